@@ -1,0 +1,21 @@
+Option Compare Text
+
+Imports ES_CHAR
+
+''' <summary>
+''' Process-wide session state for the current user, home, operator and connection, shared by
+''' all code in this namespace.
+''' </summary>
+Module gModule
+    Public g_oEMnew As cESM                   ' 实体管理器
+    Public goUser As ESUser
+    Public g_oHome As ESHome
+    Public g_oOperator As Object            '当前操作者对象
+    Public g_sCmdLoginActionXml As String
+    Public g_oUserOpt As ES_CHAR.CESType_UserOption
+
+    Public g_newConnState As ES_CHAR.CESTypeConnState
+    Public Const cstBuiltIn As Integer = 2 '内建功能（界面化操作）
+    Public g_oAclRule As CESType_AclRule    '全局权限
+
+End Module

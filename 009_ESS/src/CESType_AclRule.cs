@@ -1,0 +1,14 @@
+/// <summary>
+/// Read/write and design rights each take a scope, department set and role set.
+/// </summary>
+public class CESType_AclRule {
+    public int RWScope;
+    public int RWDeptSet;
+    public int RWRoleSet;
+    public int DgnScope;
+    public int DgnDeptSet;
+    public int DgnRoleSet;
+    public bool ExcludeAdmin;
+    public bool RWHasDesignAuth;
+    public bool AdminDesignAll;
+}

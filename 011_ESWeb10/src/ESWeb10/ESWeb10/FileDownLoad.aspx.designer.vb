@@ -1,0 +1,4 @@
+Namespace ESWeb10.ESWeb10
+Partial Public Class FileDownLoad
+End Class
+End Namespace

@@ -1,0 +1,7 @@
+Option Strict On
+Option Explicit On
+
+Namespace ESWeb10.ESWeb10
+Partial Public Class CasePrint
+End Class
+End Namespace

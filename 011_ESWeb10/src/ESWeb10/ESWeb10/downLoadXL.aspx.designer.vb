@@ -1,0 +1,4 @@
+Namespace ESWeb10.ESWeb10
+Partial Public Class Appfunc_downLoadXL
+End Class
+End Namespace

@@ -1,0 +1,26 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace ESWeb10.ESWeb10
+Partial Public Class left_begin1
+
+    '''<summary>
+    '''form1 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''tvTreeView 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents tvTreeView As Global.System.Web.UI.WebControls.TreeView
+End Class
+End Namespace

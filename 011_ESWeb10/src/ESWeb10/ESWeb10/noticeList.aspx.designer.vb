@@ -1,0 +1,44 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace ESWeb10.ESWeb10
+Partial Public Class Appfunc_noticeList
+
+    '''<summary>
+    '''form1 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''pList 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents pList As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''pnlNoticeList 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents pnlNoticeList As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''lblNotice 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents lblNotice As Global.System.Web.UI.WebControls.Label
+End Class
+End Namespace

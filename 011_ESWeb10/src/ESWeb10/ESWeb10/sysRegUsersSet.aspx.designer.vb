@@ -1,0 +1,31 @@
+Namespace ESWeb10.ESWeb10
+Partial Public Class sysRegUsersSet
+
+    '''<summary>
+    '''Form1 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents Form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''tvTreeView 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents tvTreeView As Global.System.Web.UI.WebControls.TreeView
+
+    '''<summary>
+    '''frmGrd 控件。
+    '''</summary>
+    '''<remarks>
+    '''自动生成的字段。
+    '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
+    '''</remarks>
+    Protected WithEvents frmGrd As Global.System.Web.UI.HtmlControls.HtmlGenericControl
+End Class
+End Namespace

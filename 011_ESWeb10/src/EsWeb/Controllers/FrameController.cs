@@ -1,0 +1,813 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Data.CommonDB;
+using System.Data.ESBase;
+using System.Data.ESCal;
+using System.Data.ESCore;
+using System.Data.ESDataSet;
+using System.Data.ESExpCal;
+using System.Data.ESORM;
+using System.Data.ESRDBMS;
+using System.Linq;
+using System.Web.Mvc;
+using EsWeb.Models;
+using EsWeb.Utility;
+using Newtonsoft.Json;
+
+namespace EsWeb.Controllers
+{
+	[Auth("Admin,Designer")]
+	public class FrameController : ModuleController
+	{
+		[Auth("AuthAdmin")]
+		public ApiResult GetSubjects()
+		{
+			int num = -1;
+			int userId = UserId;
+			int readonlyType = 0;
+			cBOs allBOsForDesigner = GetAllBOsForDesigner(num, userId, readonlyType, new CESEnum_objType[]
+			{
+				CESEnum_objType.cESBanner
+			});
+			cESBannerRepo cESBannerRepo = new cESBannerRepo();
+			cESBannerRepo.Connect(st, "", "");
+			cESBanners all = cESBannerRepo.GetAll(2, 0);
+			var source = from b in all
+			join c in allBOsForDesigner on b.BannerId equals c.ObjId into bs
+			from c in bs.DefaultIfEmpty()
+			select new
+			{
+				id = b.BannerId, 
+				name = b.BannerName, 
+				isUser = c != null && !b.BuiltIn, 
+				ord = (c != null) ? b.OrdNo : 0, 
+				isDyn = b.IsDynamic
+			};
+			return Api(source.OrderBy(t => t.ord));
+		}
+
+		private cBOs GetAllSubjectObj()
+		{
+			return GetAllBOsForDesigner(-1, !IsAuthAdmin ? UserId : 0, 0, new CESEnum_objType[]
+			{
+				CESEnum_objType.cESDb, 
+				CESEnum_objType.cESPage, 
+				CESEnum_objType.cESBillPrintModel, 
+				CESEnum_objType.cESReport, 
+				CESEnum_objType.cESMapModel, 
+				CESEnum_objType.cESToolPrintModel
+			});
+		}
+
+		protected MenuItem MakeMenuItem(cBO item)
+		{
+			return new MenuItem
+			{
+				Name = item.Name, 
+				Id = item.ObjId.ToString(), 
+				Type = ((int)item.ObjType).ToString(), 
+				Data = item.RtId
+			};
+		}
+
+		[Auth("AuthAdmin")]
+		public ApiResult GetSubject(int id)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			cESBanner it = esbannerRepo.GetOne(id);
+			if (it == null)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			bool flag = id == 0;
+			if (it.BaseObj.DesignAcl.Exists((cBODesignAci t) => t.DesignerId == this.st.loginInfo.userId))
+			{
+				flag = true;
+			}
+			if (!flag)
+			{
+				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
+				{
+					','
+				}, StringSplitOptions.RemoveEmptyEntries);
+				int num = this.UserId;
+				flag = array.Contains(num.ToString());
+			}
+			bool flag2 = !flag && this.st.loginInfo.isAuthAdmin;
+			if (flag2)
+			{
+				return Api(new
+				{
+					id = it.BannerId, 
+					name = it.BannerName, 
+					builtIn = it.BuiltIn, 
+					auths = from t in it.BaseObj.Acl
+					select new
+					{
+						id = t.Id, 
+						@by = t.AuthBy, 
+						name = t.Name, 
+						deptIds = t.DeptIds, 
+						deptNames = t.DeptNames, 
+						deptScope = t.DeptScope
+					}
+				});
+			}
+			MenuItem root = new MenuItem();
+			cBOs cBOs = null;
+			bool flag3 = !it.BuiltIn;
+			if (flag3)
+			{
+				cBOs = this.GetAllSubjectObj();
+				List<ESTmpClass> tmpClasses = this.GetTmpClasses();
+				foreach (ESTmpClass item in tmpClasses)
+				{
+					MenuItem menuItem = root;
+					string[] array2 = item.Path.Split(new char[]
+					{
+						'.'
+					}, StringSplitOptions.RemoveEmptyEntries);
+					for (int i = 0; i < array2.Length; i++)
+					{
+						string key = array2[i];
+						MenuItem menuItem2 = menuItem.Children.Where((MenuItem m) => m.Id == "C" + key).FirstOrDefault();
+						if (menuItem2 == null)
+						{
+							menuItem2 = new MenuItem
+							{
+								Id = "C" + key, 
+								Type = "F"
+							};
+							int j;
+							for (j = 0; j < menuItem.Children.Count; j++)
+							{
+								bool flag4 = menuItem.Children[j].Type != "F";
+								if (flag4)
+								{
+									break;
+								}
+							}
+							menuItem.Children.Insert(j, menuItem2);
+						}
+						menuItem = menuItem2;
+					}
+					menuItem.Name = item.ClassName;
+					menuItem.Data = item.Path;
+					foreach (cBO bo in cBOs)
+					{
+						bool flag5 = bo.ClassId == item.ClassId;
+						if (flag5)
+						{
+							menuItem.Children.Add(this.MakeMenuItem(bo));
+						}
+					}
+				}
+				MenuItem menuItem3 = new MenuItem
+				{
+					Type = "none", 
+					Id = "none"
+				};
+				MenuItem menuItem4 = new MenuItem
+				{
+					Type = "map", 
+					Id = "map"
+				};
+				foreach (cBO bo in cBOs)
+				{
+					bool flag6 = bo.ClassId == 0;
+					if (flag6)
+					{
+						bool flag7 = bo.ObjType == CESEnum_objType.cESMapModel;
+						if (flag7)
+						{
+							menuItem4.Children.Add(this.MakeMenuItem(bo));
+						}
+						else
+						{
+							menuItem3.Children.Add(this.MakeMenuItem(bo));
+						}
+					}
+				}
+				bool flag8 = menuItem4.Children.Count > 0;
+				if (flag8)
+				{
+					root.Children.Insert(0, menuItem4);
+				}
+				bool flag9 = menuItem3.Children.Count > 0;
+				if (flag9)
+				{
+					root.Children.Insert(0, menuItem3);
+				}
+			}
+			ESUsers allDesigners = this._GetAllDesigners();
+			IEnumerable<object> Items = it.Items.Select((cESBannerItem t) => new
+			{
+				id = t.ObjId, 
+				name = t.ObjName, 
+				type = cBOs.Find((cBO m) => m.ObjId == t.ObjId).ObjType, 
+				start = t.IsStart, 
+				fltId = t.FilterFldId, 
+				fltName = t.FilterFldName
+			});
+			return Api(new
+			{
+				id = it.BannerId, 
+				name = it.BannerName, 
+				builtIn = it.BuiltIn, 
+				auths = from t in it.BaseObj.Acl
+				select new
+				{
+					id = t.Id, 
+					@by = t.AuthBy, 
+					name = t.Name, 
+					deptIds = t.DeptIds, 
+					deptNames = t.DeptNames, 
+					deptScope = t.DeptScope
+				}, 
+				designers = from t in allDesigners
+				select new FrameController.DesignAuthParam
+				{
+					Id = t.Id, 
+					Name = t.Name, 
+					Dgn = (it.BaseObj.DesignAcl.Where((cBODesignAci m) => m.DesignerId == t.Id).Count<cBODesignAci>() > 0)
+				}, 
+				items = Items, 
+				std = root.Children, 
+				showLeftTree = it.ShowLeftTree, 
+				autoExpand = it.AutoExpand, 
+				hideFolder = it.HideFolder, 
+				logoPath = (string.IsNullOrEmpty(it.BaseObj.LogoPath) ? "" : Util.DynamicImgPath(it.BaseObj.LogoPath)), 
+				isDynamic = it.IsDynamic, 
+				stdId = it.StdId, 
+				layout = it.Layout
+			});
+		}
+
+		public ApiResult SortSubject(string ids)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			bool flag = !esbannerRepo.SetOrder(ids);
+			if (flag)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			return Api();
+		}
+
+		[Auth("AuthAdmin")]
+		public ApiResult SaveSubjectAuth(int id, string name, List<FrameController.AuthItemParam> auths)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			cESBanner it = esbannerRepo.GetOne(id);
+			bool flag = it == null;
+			if (flag)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			it.BannerName = name;
+			this.UpdSubjectAuth(it, auths);
+			bool flag2 = !esbannerRepo.Update(ref it);
+			if (flag2)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			return Api();
+		}
+
+		public ApiResult DeleteSubject(int id)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			bool flag = !esbannerRepo.Delete(id);
+			if (flag)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			return Api();
+		}
+
+		private void UpdSubjectAuth(cESBanner it, List<FrameController.AuthItemParam> auths)
+		{
+			it.BaseObj.Acl.Clear();
+			bool flag = auths == null;
+			if (!flag)
+			{
+				foreach (FrameController.AuthItemParam i in auths)
+				{
+					cBOAci item = new cBOAci
+					{
+						AuthBy = i.AuthBy
+					};
+					bool flag2 = i.AuthBy == 1;
+					if (flag2)
+					{
+						item.UserId = i.Id;
+						item.UserName = i.Name;
+					}
+					else
+					{
+						item.RoleId = i.Id;
+						item.RoleName = i.Name;
+						item.DeptIds = i.DeptIds;
+						item.DeptNames = i.DeptNames;
+						bool flag3 = !string.IsNullOrEmpty(i.DeptIds);
+						if (flag3)
+						{
+							item.DeptScope = 1;
+						}
+					}
+					it.BaseObj.Acl.Add(item);
+				}
+			}
+		}
+
+		public ApiResult SaveSubject(int id, string name, List<FrameController.AuthItemParam> auths, List<FrameController.SubjectItemParam> items, List<FrameController.DesignAuthParam> designers, bool showLeftTree, string logoPath, bool autoExpand = false, bool hideFolder = false)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			cESBanner it = (id == 0) ? new cESBanner() : esbannerRepo.GetOne(id);
+			bool flag = it == null;
+			if (flag)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			bool flag2 = !it.BuiltIn;
+			if (flag2)
+			{
+				it.BannerName = name;
+				it.ShowLeftTree = showLeftTree;
+				it.AutoExpand = autoExpand;
+				it.HideFolder = hideFolder;
+				it.Items.Clear();
+				foreach (FrameController.SubjectItemParam i in items)
+				{
+					it.Items.Add(new cESBannerItem
+					{
+						ObjId = i.Id,
+						ObjName = i.Name,
+						IsStart = i.IsStart,
+						FilterFldId = i.FilterFldId
+					});
+				}
+				bool flag3 = Enumerable.Count<FrameController.DesignAuthParam>(from t in designers
+				where t.Id == this.UserId
+				select t) == 0;
+				bool flag4 = flag3;
+				if (flag4)
+				{
+					designers.Add(new FrameController.DesignAuthParam
+					{
+						Id = this.UserId, 
+						Dgn = true
+					});
+				}
+				it.BaseObj.DesignAcl.Clear();
+				foreach (FrameController.DesignAuthParam i2 in designers)
+				{
+					it.BaseObj.DesignAcl.Add(new cBODesignAci
+					{
+						DesignerId = i2.Id, 
+						DesignerName = i2.Name, 
+						Dgn = i2.Dgn
+					});
+				}
+				it.BaseObj.LogoPath = (string.IsNullOrEmpty(logoPath) ? "" : Util.DeDynamicImgPath(logoPath));
+			}
+			this.UpdSubjectAuth(it, auths);
+			bool flag5 = it.BannerId == 0;
+			if (flag5)
+			{
+				bool flag6 = !esbannerRepo.Add(ref it);
+				if (flag6)
+				{
+					this.EchoError(esbannerRepo);
+				}
+			}
+			else
+			{
+				bool flag7 = !esbannerRepo.Update(ref it);
+				if (flag7)
+				{
+					this.EchoError(esbannerRepo);
+				}
+			}
+			return Api();
+		}
+
+		public ApiResult GetFilterFlds(string id, bool isQry = false)
+		{
+			Dictionary<int, string> dictionary = new Dictionary<int, string>();
+			if (isQry)
+			{
+				ESQryRepo esqryRepo = new ESQryRepo();
+				esqryRepo.Connect(this.st, "", "");
+				cESQry one = esqryRepo.GetOne(int.Parse(id), true, 0, false);
+				foreach (cESQryFld i in one.Flds)
+				{
+					bool flag = i.BaseType == CESEnum_BaseType.cESDate || i.BaseType == CESEnum_BaseType.cESEventDate || i.BaseType == CESEnum_BaseType.cESTime;
+					if (flag)
+					{
+						dictionary.Add(i.FldId, string.Format("{0}.{1}", one.Ds.DtName, i.FldName));
+					}
+				}
+				foreach (cESQrySubTab i2 in one.SubTabs)
+				{
+					foreach (cESQryFld i3 in i2.Flds)
+					{
+						bool flag2 = i3.BaseType == CESEnum_BaseType.cESDate || i3.BaseType == CESEnum_BaseType.cESEventDate || i3.BaseType == CESEnum_BaseType.cESTime;
+						if (flag2)
+						{
+							dictionary.Add(i3.FldId, string.Format("{0}.{1}", one.Ds.DtName, i3.FldName));
+						}
+					}
+				}
+			}
+			else
+			{
+				ESRtTableRepo esrtTableRepo = new ESRtTableRepo();
+				esrtTableRepo.Connect(this.st, "", "");
+				ESRtTables all = esrtTableRepo.GetAll(new CESType_FilterRtTable
+				{
+					RtId = id
+				}, true, false, false, false);
+				foreach (ESRtTable i4 in all)
+				{
+					foreach (ESRtField i5 in i4.Fields)
+					{
+						bool flag3 = !i5.IsVirtual;
+						if (flag3)
+						{
+							bool flag4 = i5.BaseType == CESEnum_BaseType.cESDate || i5.BaseType == CESEnum_BaseType.cESEventDate || i5.BaseType == CESEnum_BaseType.cESTime;
+							if (flag4)
+							{
+								dictionary.Add(i5.Id, string.Format("{0}.{1}", i4.Name, i5.Name));
+							}
+						}
+					}
+				}
+			}
+			return Api(new
+			{
+				flds = dictionary.Select((KeyValuePair<int, string> t) => new
+				{
+					id = t.Key, 
+					name = t.Value
+				}), 
+				prefs = (from t in dictionary.Values
+				select t.Substring(0, t.IndexOf("."))).Distinct<string>()
+			});
+		}
+
+		public ApiResult GetDynamicSubject(int id)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			cESBanner it = esbannerRepo.GetOne(id);
+			bool flag = it == null;
+			if (flag)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			bool flag2 = false;
+			bool flag3 = it.BaseObj.DesignAcl.Exists((cBODesignAci t) => t.DesignerId == this.st.loginInfo.userId);
+			if (flag3)
+			{
+				flag2 = true;
+			}
+			bool flag4 = !flag2;
+			if (flag4)
+			{
+				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
+				{
+					','
+				}, StringSplitOptions.RemoveEmptyEntries);
+				int num = this.UserId;
+				flag2 = array.Contains(num.ToString());
+			}
+			bool flag5 = !flag2 || it.BuiltIn;
+			ApiResult result;
+			if (flag5)
+			{
+				result = Api();
+			}
+			else
+			{
+				cBOs objs = this.GetAllBOsForDesigner(-1, 0, 0, new CESEnum_objType[]
+				{
+					CESEnum_objType.cESDb, 
+					CESEnum_objType.cESPage
+				});
+				IEnumerable<object> Items = from t in it.Items
+				where objs.ContainsId(t.ObjId)
+				select new
+				{
+					id = t.ObjId, 
+					name = t.ObjName, 
+					type = objs.Find((cBO m) => m.ObjId == t.ObjId).ObjType, 
+					rtValue = objs.Find((cBO m) => m.ObjId == t.ObjId).RtId, 
+					fltId = t.FilterFldId, 
+					fltName = t.FilterFldName
+				};
+				string text = "";
+				bool flag6 = it.StdId != 0;
+				if (flag6)
+				{
+					ESFillStdRepo esfillStdRepo = new ESFillStdRepo();
+					esfillStdRepo.Connect(this.st, "", "");
+					ESFillStds all = esfillStdRepo.GetAll(new CESType_FilterDropdown
+					{
+						Id = it.StdId.ToString()
+					});
+					bool flag7 = all.Count == 1;
+					if (flag7)
+					{
+						text = all[0].Name;
+					}
+				}
+				result = Api(new
+				{
+					id = it.BannerId, 
+					name = it.BannerName, 
+					items = Items, 
+					isDynamic = it.IsDynamic, 
+					stdId = it.StdId, 
+					stdName = text, 
+					layout = it.Layout
+				});
+			}
+			return result;
+		}
+
+		public ApiResult SaveDynamicSubject(int id, bool isDynamic, int stdId, CESEnum_DynamicLayout layout, List<FrameController.SubjectItemParam> items)
+		{
+			cESBannerRepo esbannerRepo = new cESBannerRepo();
+			esbannerRepo.Connect(this.st, "", "");
+			cESBanner it = esbannerRepo.GetOne(id);
+			bool flag = it == null;
+			if (flag)
+			{
+				this.EchoError(esbannerRepo);
+			}
+			bool builtIn = it.BuiltIn;
+			ApiResult result;
+			if (builtIn)
+			{
+				result = Api();
+			}
+			else
+			{
+				it.IsDynamic = isDynamic;
+				it.StdId = stdId;
+				it.Layout = layout;
+				foreach (cESBannerItem obj in it.Items)
+				{
+					FrameController.SubjectItemParam subjectItemParam = items.Find((FrameController.SubjectItemParam t) => t.Id == obj.ObjId);
+					bool flag2 = subjectItemParam != null;
+					if (flag2)
+					{
+						obj.FilterFldId = subjectItemParam.FilterFldId;
+					}
+				}
+				bool flag3 = !esbannerRepo.Update(ref it);
+				if (flag3)
+				{
+					this.EchoError(esbannerRepo);
+				}
+				result = Api();
+			}
+			return result;
+		}
+
+		private WebSetting GetWebSetting()
+		{
+			ESHomeRepo eshomeRepo = new ESHomeRepo();
+			eshomeRepo.Connect(this.st, "", "");
+			ESHome one = eshomeRepo.GetOne(true, false);
+			return string.IsNullOrEmpty(one.WebSetting) ? new WebSetting() : JsonConvert.DeserializeObject<WebSetting>(one.WebSetting);
+		}
+
+		private ApiResult SaveWebSetting(Action<WebSetting> upd)
+		{
+			ESHomeRepo eshomeRepo = new ESHomeRepo();
+			eshomeRepo.Connect(this.st, "", "");
+			ESHome one = eshomeRepo.GetOne(true, false);
+			WebSetting arg = string.IsNullOrEmpty(one.WebSetting) ? new WebSetting() : JsonConvert.DeserializeObject<WebSetting>(one.WebSetting);
+			upd(arg);
+			one.WebSetting = JsonConvert.SerializeObject(arg);
+			bool flag = !eshomeRepo.Save(one, false, false, false);
+			if (flag)
+			{
+				this.EchoError(eshomeRepo);
+			}
+			CacheHelper.GetESHome(this.st, true);
+			return Api();
+		}
+
+		public ApiResult GetLoginSetting()
+		{
+			WebSetting webSetting = this.GetWebSetting();
+			return Api(new
+			{
+				login = webSetting.Login
+			});
+		}
+
+		[ValidateInput(false)]
+		public ApiResult SaveLoginSetting(LoginSetting setting)
+		{
+			this.SaveWebSetting(delegate(WebSetting it)
+			{
+				it.Login = setting;
+			});
+			return Api();
+		}
+
+		[Auth("EveryOne")]
+		public ApiResult GetDashBoards()
+		{
+			ESHome esHome = CacheHelper.GetESHome(this.st, false);
+			bool useBI = esHome.UseBI;
+			ApiResult result;
+			if (useBI)
+			{
+				string url = JsonConvert.DeserializeAnonymousType(esHome.BIUrl, new[]
+				{
+					new
+					{
+						BIUrl = ""
+					}
+				}).Select(t => t.BIUrl).FirstOrDefault<string>();
+				var source = BIHelper.GetDashBoardList(this.st).Select((KeyValuePair<int, string> t) => new
+				{
+					id = t.Key,
+					name = t.Value,
+					url = url + "/home/board?objId=" + t.Key + "&QZToken=" + this.st.loginInfo.authToken
+				});
+				var list = source.ToList();
+				var value = new
+				{
+					id = 0,
+					name = Util.GetString(this.mRm, "R80010", "全部"),
+					url = url + "/home/embed?QZToken=" + this.st.loginInfo.authToken
+				};
+				list.Add(value);
+				result = Api(list);
+			}
+			else
+			{
+				result = Api();
+			}
+			return result;
+		}
+
+		public ApiResult GetHome()
+		{
+			WebSetting webSetting = this.GetWebSetting();
+			return Api(webSetting.Home);
+		}
+
+		public ApiResult SaveHome(HomeLayout layout)
+		{
+			ApiResult result = this.SaveWebSetting(delegate(WebSetting w)
+			{
+				w.Home = layout;
+			});
+			return result;
+		}
+
+		public ApiResult GetLayout()
+		{
+			WebSetting webSetting = this.GetWebSetting();
+			return Api(webSetting.Layout);
+		}
+
+		private cESApplication GetAppInfo()
+		{
+			ESApplicationRepo esapplicationRepo = new ESApplicationRepo();
+			esapplicationRepo.Connect(this.st, "", "");
+			return esapplicationRepo.GetOne(this.st.loginInfo.appId);
+		}
+
+		public ApiResult SaveLayout(WebSettingLayout layout)
+		{
+			ApiResult result = this.SaveWebSetting(delegate(WebSetting setting)
+			{
+				setting.Layout.Title = layout.Title;
+				bool flag = layout.Icon == null;
+				if (flag)
+				{
+					setting.Layout.Icon = "";
+				}
+				else
+				{
+					bool flag2 = !string.IsNullOrEmpty(layout.Icon) && !layout.Icon.StartsWith("data:image");
+					if (flag2)
+					{
+						string filename = Util.MapPath("~/" + layout.Icon);
+						if (this.IsUnderAppRoot(filename))
+						{
+							setting.Layout.Icon = this.ToBase64(filename);
+						}
+					}
+				}
+				setting.Layout.Theme = layout.Theme;
+				setting.Layout.MenuPosition = layout.MenuPosition;
+				setting.Layout.Styles = layout.Styles;
+				setting.Layout.TodoPosition = layout.TodoPosition;
+				string filename2 = Util.MapPath("~/chart/static/favicon_" + this.st.db.ToLower() + ".ico");
+				setting.Layout.LastUpdTime = DateTime.Now;
+				Util.GetFavIco(setting.Layout, filename2);
+			});
+			return result;
+		}
+
+		private bool IsUnderAppRoot(string filename)
+		{
+			string root = Path.GetFullPath(Util.MapPath("~/")).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
+			string full = Path.GetFullPath(filename);
+			return full.StartsWith(root, StringComparison.OrdinalIgnoreCase);
+		}
+
+		public ApiResult GetAds()
+		{
+			ESSysSettingRepo esSysSettingRepo = new ESSysSettingRepo();
+			esSysSettingRepo.Connect(this.st, "", "");
+			cESSysSetting option = esSysSettingRepo.GetOption(false);
+			List<Ad> list = null;
+			bool flag = !string.IsNullOrEmpty(option.Ads);
+			if (flag)
+			{
+				list = JsonConvert.DeserializeObject<List<Ad>>(option.Ads);
+				bool flag2 = list != null && list.Count > 0;
+				if (flag2)
+				{
+					list = (from t in list
+					where t.View == 1
+					select t).ToList<Ad>();
+				}
+			}
+			WebSetting webSetting = this.GetWebSetting();
+			return Api(new
+			{
+				setting = webSetting.Ads, 
+				ads = list
+			});
+		}
+
+		public ApiResult SaveAds(List<Ad> ads)
+		{
+			this.SaveWebSetting(delegate(WebSetting it)
+			{
+				it.Ads = ads;
+			});
+			return Api();
+		}
+
+		public class AuthItemParam
+		{
+			public int AuthBy { get; set; }
+
+			public int Id { get; set; }
+
+			public string Name { get; set; }
+
+			public int DeptScope { get; set; }
+
+			public string DeptIds { get; set; }
+
+			public string DeptNames { get; set; }
+		}
+
+		public class SubjectItemParam
+		{
+			public int Id { get; set; }
+
+			public string Name { get; set; }
+
+			public int Type { get; set; }
+
+			public bool IsStart { get; set; }
+
+			public int FilterFldId { get; set; }
+		}
+
+		public class DesignAuthParam
+		{
+			public int Id { get; set; }
+
+			public string Name { get; set; }
+
+			public bool Dgn { get; set; }
+
+			public bool Qry { get; set; }
+
+			public bool Rewrite { get; set; }
+
+			public bool Map { get; set; }
+		}
+	}
+}

@@ -1,0 +1,11 @@
+using System.Web.Mvc;
+using wxCrypt;
+
+namespace EsWeb.Controllers
+{
+    [Auth]
+    public class RepCaseBaseController : BaseApiController
+    {
+
+    }
+}

@@ -1,0 +1,16 @@
+using CESEnum;
+using CESType;
+using ESCore;
+using System.ComponentModel.DataAnnotations;
+using Resources;
+
+namespace EsWeb.Models
+{
+    /// <summary>
+    /// Adds an Id so a posted field can carry its id with the ESRtField values.
+    /// </summary>
+    public class PostESRtField : ESRtField
+    {
+        public int Id;
+    }
+}

@@ -1,0 +1,17 @@
+using EsWeb.Utility;
+using EsWeb.Utility.Im;
+using EsCore;
+using EWAInterfaces;
+
+namespace EsWeb.Utility
+{
+    public class DoWiData
+    {
+        public string rtId;
+        public string rcId;
+        public int op;
+        public string wiId;
+        public int canUntreadWi;
+    }
+
+}

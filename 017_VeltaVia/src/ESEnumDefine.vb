@@ -1,0 +1,182 @@
+Option Compare Text
+
+''' <summary>
+''' 2018/06/13 时间有关
+''' </summary>
+''' <remarks></remarks>
+Public Enum CESEnum_TimeFmt
+    DateOrTime = 0
+    PureDate = 1
+
+    PureTime = 2
+
+    DateTime = 3
+
+End Enum
+
+''' <summary>
+''' 2018/07/04
+''' </summary>
+''' <remarks></remarks>
+Public Enum CESEnum_BookType
+    ''' <summary>
+    ''' An unassigned CESEnum_BookType holds 0, which is BkGeneral, not BkNone.
+    ''' </summary>
+    BkNone = -1
+
+    BkGeneral = 0
+
+    BkTmp = 1
+
+    BkCase = 2
+
+End Enum
+
+''' <summary>
+''' No member has the value 0, which is what an unassigned style holds.
+''' </summary>
+Public Enum CESEnum_TabStyle
+    simple = 1
+
+    byRow = 2
+
+    byCol = 3
+
+    cross = 4
+
+End Enum
+
+''' <summary>
+''' 2019/03/15
+''' </summary>
+''' <remarks></remarks>
+Public Enum CesEnum_FilterType
+    ''' <summary>
+    ''' The values are implicit, CesTmp = 0 through CesFilter = 5, so inserting or reordering
+    ''' members shifts every later number.
+    ''' </summary>
+    CesTmp
+    CesTodo
+    CesDone
+    CesView
+    CesPopList
+    CesFilter
+End Enum
+''' <summary>
+''' 2018/07/03
+''' </summary>
+''' <remarks></remarks>
+Public Enum CESEnum_fileFormat
+    Xlsx
+    Xls
+    Xlsm
+    Xlsb
+
+End Enum
+
+''' <summary>
+''' The values are explicit and have gaps (1, 2, 7 and 8 are unused), so new members should be given
+''' explicit values too.
+''' </summary>
+Public Enum CESxlEnum_ctlType
+
+    eXlHidden = -3
+
+    eXlReadOnly = -1
+
+    eXlGeneral = 0
+    '2018/08/26
+    eXlDropDown = 3
+    eXlTree = 4
+    eXlListSel = 5
+
+    eXlDynamic = 6
+
+    eXlInfoCollection = 9
+
+    eXlPic = 10
+
+    eXlLink = 11
+
+    eXlDate = 12
+
+    '2019/04/07 电子签章
+    eXlSignature = 13
+End Enum
+
+#Region "与Dm相关"
+''' <summary>
+''' 2018/08/01 树型节点的类型
+''' </summary>
+''' <remarks></remarks>
+Public Enum DMTvType
+    ''' <summary>
+    ''' 2018/08/01 
+    ''' </summary>
+    ''' <remarks></remarks>
+    None
+
+    ''' <summary>
+    ''' 2018/08/01
+    ''' </summary>
+    ''' <remarks></remarks>
+    Docs
+
+    ''' <summary>
+    ''' 2018/08/01
+    ''' </summary>
+    ''' <remarks></remarks>
+    Doc
+
+    ''' <summary>
+    '''  2018/08/29
+    ''' </summary>
+    ''' <remarks></remarks>
+    DocWithNoManage
+
+    FolderRW
+    ''' <summary>
+    ''' 2018/08/01
+    ''' </summary>
+    ''' <remarks></remarks>
+    FolderR
+
+    ''' <summary>
+    ''' 2018/08/01
+    ''' </summary>
+    ''' <remarks></remarks>
+    FolderW
+
+    ''' <summary>
+    ''' 2019/02/24
+    ''' </summary>
+    FindDocs
+End Enum
+
+''' <summary>
+''' A module with no access modifier is Friend, so CESEnum_SaveChoice can be used only inside this
+''' assembly.
+''' </summary>
+Module Enum_ESCBase
+    Public Enum CESEnum_SaveChoice
+        eChoiceSave = 1
+
+        eChoiceCancel = 2
+
+        eChoiceClose = 3
+    End Enum
+End Module
+
+Public Enum CESEnum_pathType
+    SaveTmp2Local = 1
+    SaveRep2Local = 2
+    ExportForm = 3
+    ExportData = 4
+    ImportData = 5
+    ExportTmpPath = 6
+    ImportTmpPath = 7
+    ExportTmpWordPath = 8
+    CreateWordPath = 9
+    BatchImportExcelPath = 10
+End Enum
+#End Region

@@ -1,0 +1,321 @@
+Option Compare Text
+Option Strict Off
+Option Explicit On
+
+Imports ESCore
+Imports System.Xml
+Imports Ocx11
+Imports ESCore.ModPrint
+Imports ESMbCore.ModCor
+Imports System.Windows.Forms
+
+Partial Friend Class frmDgn_PrintProp
+    Inherits BaseDialogForm
+
+    Public Function ShowAndReturn(ByVal rtId As String, ByVal sheetName As String, ByVal sheetNo As String, ByVal which As Integer, ByVal propRoot As XmlElement, ByVal sheetNode As XmlElement, ByRef pagerChanged As Boolean) As System.Windows.Forms.DialogResult
+        m_sRtId = rtId
+        m_sSheetName = sheetName
+        m_sSheetNo = sheetNo
+        m_iWhich = which
+        m_oPropRoot = propRoot
+        m_oSheetNode = sheetNode
+
+        ' Shown modeless with the Excel window as owner; the loop below keeps messages flowing and
+        ' returns only once the form is closed and disposed.
+        Me.Show(New WindowWrapper(AppInstance.ExcelAppHwnd))
+        Do While Not Me.IsDisposed
+            System.Threading.Thread.Sleep(50)
+            ' Without DoEvents the form would never process input and the loop would not end; the
+            ' Sleep keeps the wait from spinning a core.
+            System.Windows.Forms.Application.DoEvents()
+        Loop
+
+        ' pagerChanged is written only on OK, so on Cancel the caller's value is left as it was.
+        If Me.DialogResult = Windows.Forms.DialogResult.OK Then
+            pagerChanged = m_bPaperChanged
+        End If
+        ' Gives focus back to Excel after the dialog closes.
+        NativeMethods.SetForegroundWindow(AppInstance.ExcelAppHwnd)
+
+        ShowAndReturn = Me.DialogResult
+    End Function
+
+	Private Sub AddEmptyRow()
+		' A single row with an empty first cell is reused rather than followed by a second blank
+		' row.
+		If GridVars.RowCount = 1 Then
+			If GridVars.Text(0, 1) = "" Then
+				GridVars.SelectedRow(0)
+			Else
+				GridVars.RowCount = GridVars.RowCount + 1
+				GridVars.SelectedRow(GridVars.RowCount - 1)
+			End If
+		Else
+			GridVars.RowCount = GridVars.RowCount + 1
+			GridVars.SelectedRow(GridVars.RowCount - 1)
+		End If
+		GridVars.ImageValue(GridVars.CurrentRowIndex, 3) = ImageList1.Images(1)
+	End Sub
+	
+	Private Function IsThereEmptyRow() As Boolean
+		
+		Dim i As Integer
+		
+		' Row 0 is not checked. A row counts as empty only when both column 1 and column 2 are
+		' blank.
+		For i = 1 To GridVars.RowCount - 1
+			If GridVars.Text(i, 1) = "" And GridVars.Text(i, 2) = "" Then
+				IsThereEmptyRow = True
+				Exit Function
+			End If
+		Next 
+		IsThereEmptyRow = False
+	End Function
+	
+	Private Sub cboNotPrintArea_SelectedIndexChanged(ByVal sender As System.Object, ByVal args As EventArgs) Handles cboNotPrintArea.SelectedIndexChanged
+		' Only item data 0 allows picking fields. Any other choice also drops the earlier
+		' selection so it is not kept unseen.
+		If CInt(cboNotPrintArea.ItemData) = 0 Then
+			cmdSelFldsNotPrint.Enabled = True
+		Else
+			cmdSelFldsNotPrint.Enabled = False
+			m_sFldsNotPrint = ""
+			txtFldsNotPrint.Text = ""
+		End If
+	End Sub
+	
+	Private Sub chkOverprint_CheckStateChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkOverprint.CheckStateChanged
+        ' Overprint fields and tab 4 are never enabled together. The Indeterminate state disables
+        ' both.
+        fraPrintFlds.Enabled = (chkOverprint.CheckState = System.Windows.Forms.CheckState.Checked)
+        SSTab.TabPages.Item(4).Enabled = (chkOverprint.CheckState = System.Windows.Forms.CheckState.Unchecked)
+    End Sub
+	
+	Private Sub cmdCancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdCancel.Click
+        DialogResult = System.Windows.Forms.DialogResult.Cancel
+		Me.Close()
+	End Sub
+	
+	Private Sub cmdSelPaper_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSelPaper.Click
+        On Error GoTo Err_Handle
+        Dim iPaperType As Integer = m_oThisPaperInfo.PaperNo
+        Dim sPaperName As String = m_oThisPaperInfo.paperName
+
+        If CesControl.ShowPrintPaper(sPaperName, iPaperType) Then
+            ' Compared before PaperNo is overwritten, against the paper picked before this click
+            ' rather than the one first loaded.
+            m_bPaperChanged = Not (m_oThisPaperInfo.PaperNo = iPaperType)
+            m_oThisPaperInfo.PaperNo = iPaperType
+            m_oThisPaperInfo.paperName = sPaperName
+            ' PaperNo is 1-based, so paper 9 reads gaPaperSize(8). Its y is the height and x is
+            ' the width.
+            m_oThisPaperInfo.PaperHeight = gaPaperSize(m_oThisPaperInfo.PaperNo - 1).y
+            m_oThisPaperInfo.PaperWidth = gaPaperSize(m_oThisPaperInfo.PaperNo - 1).x
+            Call SetPaperInfoToForm()
+        End If
+
+Exit_Handle:
+        Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+        Resume Exit_Handle
+    End Sub
+
+    Private Sub cmdSelRng_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSelRng.Click
+        Dim sFlds As String
+        Dim sFldIds As String
+        Dim sFldNoVal As String
+
+        ' The current selection is passed in. Nothing changes if the picker returns False.
+        sFlds = m_sFldIds
+        sFldNoVal = ""
+        sFldIds = LoadResString(33031)
+        If CesControl.ShowSelFlds(m_sRtId, sFldIds, sFlds, sFldNoVal, False, True) Then
+            txtPrintFlds.Text = sFldNoVal
+            m_sFldIds = sFlds
+        End If
+    End Sub
+    Private Sub cmdSelFldsNotPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSelFldsNotPrint.Click
+        Dim sFlds As String
+        Dim sFldIds As String
+        Dim sFldNoVals As String
+
+        sFlds = m_sFldsNotPrint
+        sFldNoVals = ""
+        sFldIds = LoadResString(33034)
+        If CesControl.ShowSelFlds(m_sRtId, sFldIds, sFlds, sFldNoVals, False, True) Then
+            txtFldsNotPrint.Text = sFldNoVals
+            m_sFldsNotPrint = sFlds
+        End If
+    End Sub
+	
+	Private Sub CommandCellSelectorFooter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandCellSelectorFooter.Click
+        On Error GoTo Err_Handle
+		' Records which field the cell selector was opened for.
+		m_iCmdClick = esPropName.ePageFooter
+		OpenCellSelector(AddrTrans(txtFooter.Text))
+		
+		Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+
+	End Sub
+	
+	Private Sub CommandCellSelectorHeader_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandCellSelectorHeader.Click
+        On Error GoTo Err_Handle
+		m_iCmdClick = esPropName.ePageHeader
+		OpenCellSelector(AddrTrans(txtHeader.Text))
+		
+		Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+
+	End Sub
+	
+	''' <summary>
+	''' "B3|D5" gives "$B3$D5". Text without "|" is used twice, so "C4" gives "$C4$C4". Parts after
+	''' a second "|" are ignored, and empty text gives "$$".
+	''' </summary>
+	Private Function AddrTrans(ByVal addr As String) As String
+		Dim pStrAddr As String
+		Dim apicAddr() As String
+		Dim iPos As Integer
+		
+		iPos = InStr(1, addr, "|")
+		If iPos > 0 Then
+            apicAddr = Split(addr, "|")
+        Else
+            ReDim apicAddr(2)
+            apicAddr(0) = addr
+            apicAddr(1) = addr
+        End If
+
+		pStrAddr = "$" & apicAddr(0) & "$" & apicAddr(1)
+		
+		AddrTrans = pStrAddr
+		
+	End Function
+	
+	Private Sub CommandRemoveFooter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandRemoveFooter.Click
+        On Error GoTo Err_Handle
+		txtFooter.Text = ""
+		CommandRemoveFooter.Enabled = False
+		LabelFooter.Text = LoadResString(33009)
+		Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+
+	End Sub
+	
+	Private Sub CommandRemoveHeader_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandRemoveHeader.Click
+        On Error GoTo Err_Handle
+		txtHeader.Text = ""
+        CommandCellSelectorHeader.Tag = ""
+		CommandRemoveHeader.Enabled = False
+		LabelHeader.Text = LoadResString(33012)
+		Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+
+	End Sub
+	
+	Private Sub CommandSetHeader_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandSetHeader.Click
+        On Error GoTo Err_Handle
+		' Text of only spaces counts as empty here, so no header is set.
+		If Trim(txtHeader.Text) = "" Then
+			Exit Sub
+		End If
+		LabelHeader.Text = LoadResString(33013)
+		CommandRemoveHeader.Enabled = True
+		CommandSetHeader.Enabled = False
+		
+		Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+
+	End Sub
+	
+	Private Sub CommandSetFooter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandSetFooter.Click
+        On Error GoTo Err_Handle
+		If txtFooter.Text = "" Then
+			Exit Sub
+		End If
+		LabelFooter.Text = LoadResString(33014)
+		CommandRemoveFooter.Enabled = True
+		CommandSetFooter.Enabled = False
+		
+		Exit Sub
+Err_Handle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+
+	End Sub
+    Private Sub FrmDgn_PrintProp_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        On Error GoTo ErrHandle
+        ' Cleared before any dialog use so a new session starts with the paper unchanged.
+        m_bPaperChanged = False
+        InitGrid()
+        GetCboList()
+        With cboNotPrintArea
+            .AddItem(rngType.None, LoadResString(33057), True)
+            .AddItem(rngType.Specific, LoadResString(33058), True)
+
+            .SelectedIndex = 0
+        End With
+        SetForm()
+        ' Called by hand after SetForm so the enabled states match the values SetForm loaded, not
+        ' the defaults.
+        cboNotPrintArea_SelectedIndexChanged(cboNotPrintArea, New System.EventArgs())
+        chkOverprint_CheckStateChanged(chkOverprint, New System.EventArgs())
+
+        ' Values 0 and 1 open tab 1. All other values open tab 0.
+        Select Case m_iWhich
+            Case 0
+                SSTab.SelectedIndex = 1
+            Case 1
+                SSTab.SelectedIndex = 1
+            Case 2
+                SSTab.SelectedIndex = 0
+            Case Else
+                SSTab.SelectedIndex = 0
+        End Select
+
+        Dim iNode As XmlNode
+        Dim sWaterMarking As String
+        ' Only this node drives the radio buttons. A missing node or an unknown value falls back
+        ' to no watermark.
+        iNode = m_oPropRoot.SelectSingleNode("Sheet[@Text=""" & m_sSheetNo & """]/Watermarking")
+        If Not iNode Is Nothing Then
+            ' A Watermarking node without a WaterMarking attribute leaves GetNamedItem returning
+            ' Nothing. The read then fails and goes to ErrHandle.
+            sWaterMarking = iNode.Attributes.GetNamedItem("WaterMarking").InnerText
+            If sWaterMarking = ESWaterMarking.CONST_NO_WATER_MARKING Then
+                optNoWaterMarking.Checked = True
+            ElseIf sWaterMarking = ESWaterMarking.CONST_CUSTOM_WATER_MARKING Then
+                optCustomWaterMarking.Checked = True
+            ElseIf sWaterMarking = ESWaterMarking.CONST_SYSCOMPANY_WATER_MARKING Then
+                optSysWaterMarking.Checked = True
+            Else
+                optNoWaterMarking.Checked = True
+            End If
+        Else
+            optNoWaterMarking.Checked = True
+        End If
+        ' Setting Checked in code does not raise Click, so the handler is called directly to sync
+        ' the related controls.
+        Call optCustomWaterMarking_Click(optCustomWaterMarking, New EventArgs)
+        Dim oNode As System.Xml.XmlNode
+        ' The watermark settings come from a separate node keyed by the Sheet attribute.
+        ' m_oESWaterMarking stays Nothing when that node is absent.
+        oNode = m_oPropRoot.SelectSingleNode("WaterMarking[@Sheet=""" & m_sSheetNo & """]")
+        If Not oNode Is Nothing Then
+            m_oESWaterMarking = New ESWaterMarking()
+            m_oESWaterMarking.FromXml(oNode)
+        End If
+        Exit Sub
+
+ErrHandle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+		' After any load failure, OK is disabled so a partly loaded form cannot be confirmed.
+		cmdOk.Enabled = False
+	End Sub
+End Class

@@ -1,0 +1,302 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class frmDgn_RuleInsSysDTBatch
+    Inherits BaseDialogForm
+
+    'Form 重写 Dispose，以清理组件列表。
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Windows 窗体设计器所必需的
+    Private components As System.ComponentModel.IContainer
+
+    '注意: 以下过程是 Windows 窗体设计器所必需的
+    '可以使用 Windows 窗体设计器修改它。
+    '不要使用代码编辑器修改它。
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Dim DataGridViewCellStyle1 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle2 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle3 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle4 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Me.chkTriggers = New System.Windows.Forms.CheckBox()
+        Me.chkWorkFlowTask = New System.Windows.Forms.CheckBox()
+        Me.chkAdvanced = New System.Windows.Forms.CheckBox()
+        Me.tabs = New System.Windows.Forms.TabControl()
+        Me.TabPage1 = New System.Windows.Forms.TabPage()
+        Me._optOp_2 = New System.Windows.Forms.CheckBox()
+        Me._optOp_1 = New System.Windows.Forms.CheckBox()
+        Me._optOp_0 = New System.Windows.Forms.CheckBox()
+        Me.chkAppMenu = New System.Windows.Forms.CheckBox()
+        Me.chkAppHide = New System.Windows.Forms.CheckBox()
+        Me.TabPage2 = New System.Windows.Forms.TabPage()
+        Me.grd = New Ocx11.MyGrid()
+        Me.TabPage3 = New System.Windows.Forms.TabPage()
+        Me.chkUseIsNull = New System.Windows.Forms.CheckBox()
+        Me.btnOk = New System.Windows.Forms.Button()
+        Me.btnCancel = New System.Windows.Forms.Button()
+        Me.tabs.SuspendLayout()
+        Me.TabPage1.SuspendLayout()
+        Me.TabPage2.SuspendLayout()
+        CType(Me.grd, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.TabPage3.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'chkTriggers
+        '
+        Me.chkTriggers.AutoSize = True
+        Me.chkTriggers.Location = New System.Drawing.Point(18, 16)
+        Me.chkTriggers.Name = "chkTriggers"
+        Me.chkTriggers.Size = New System.Drawing.Size(72, 16)
+        Me.chkTriggers.TabIndex = 0
+        Me.chkTriggers.Tag = "3320153"
+        Me.chkTriggers.Text = "触发条件"
+        Me.chkTriggers.UseVisualStyleBackColor = True
+        '
+        'chkWorkFlowTask
+        '
+        Me.chkWorkFlowTask.AutoSize = True
+        Me.chkWorkFlowTask.Location = New System.Drawing.Point(133, 16)
+        Me.chkWorkFlowTask.Name = "chkWorkFlowTask"
+        Me.chkWorkFlowTask.Size = New System.Drawing.Size(84, 16)
+        Me.chkWorkFlowTask.TabIndex = 1
+        Me.chkWorkFlowTask.Tag = "3320154"
+        Me.chkWorkFlowTask.Text = "任务作用域"
+        Me.chkWorkFlowTask.UseVisualStyleBackColor = True
+        '
+        'chkAdvanced
+        '
+        Me.chkAdvanced.AutoSize = True
+        Me.chkAdvanced.Location = New System.Drawing.Point(260, 16)
+        Me.chkAdvanced.Name = "chkAdvanced"
+        Me.chkAdvanced.Size = New System.Drawing.Size(48, 16)
+        Me.chkAdvanced.TabIndex = 2
+        Me.chkAdvanced.Tag = "3200003"
+        Me.chkAdvanced.Text = "高级"
+        Me.chkAdvanced.UseVisualStyleBackColor = True
+        '
+        'tabs
+        '
+        Me.tabs.Controls.Add(Me.TabPage1)
+        Me.tabs.Controls.Add(Me.TabPage2)
+        Me.tabs.Controls.Add(Me.TabPage3)
+        Me.tabs.Location = New System.Drawing.Point(13, 39)
+        Me.tabs.Name = "tabs"
+        Me.tabs.SelectedIndex = 0
+        Me.tabs.Size = New System.Drawing.Size(527, 163)
+        Me.tabs.TabIndex = 3
+        '
+        'TabPage1
+        '
+        Me.TabPage1.Controls.Add(Me._optOp_2)
+        Me.TabPage1.Controls.Add(Me._optOp_1)
+        Me.TabPage1.Controls.Add(Me._optOp_0)
+        Me.TabPage1.Controls.Add(Me.chkAppMenu)
+        Me.TabPage1.Controls.Add(Me.chkAppHide)
+        Me.TabPage1.Location = New System.Drawing.Point(4, 22)
+        Me.TabPage1.Name = "TabPage1"
+        Me.TabPage1.Padding = New System.Windows.Forms.Padding(3)
+        Me.TabPage1.Size = New System.Drawing.Size(519, 137)
+        Me.TabPage1.TabIndex = 0
+        Me.TabPage1.Tag = "3320155"
+        Me.TabPage1.Text = "触发时机"
+        Me.TabPage1.UseVisualStyleBackColor = True
+        '
+        '_optOp_2
+        '
+        Me._optOp_2.AutoSize = True
+        Me._optOp_2.Location = New System.Drawing.Point(17, 61)
+        Me._optOp_2.Name = "_optOp_2"
+        Me._optOp_2.Size = New System.Drawing.Size(72, 16)
+        Me._optOp_2.TabIndex = 7
+        Me._optOp_2.Tag = "3320158"
+        Me._optOp_2.Text = "关闭时机"
+        Me._optOp_2.UseVisualStyleBackColor = True
+        '
+        '_optOp_1
+        '
+        Me._optOp_1.AutoSize = True
+        Me._optOp_1.Location = New System.Drawing.Point(17, 39)
+        Me._optOp_1.Name = "_optOp_1"
+        Me._optOp_1.Size = New System.Drawing.Size(192, 16)
+        Me._optOp_1.TabIndex = 6
+        Me._optOp_1.Tag = "3320157"
+        Me._optOp_1.Text = "准备关闭业务单据或文件时"
+        Me._optOp_1.UseVisualStyleBackColor = True
+        '
+        '_optOp_0
+        '
+        Me._optOp_0.AutoSize = True
+        Me._optOp_0.Location = New System.Drawing.Point(17, 17)
+        Me._optOp_0.Name = "_optOp_0"
+        Me._optOp_0.Size = New System.Drawing.Size(168, 16)
+        Me._optOp_0.TabIndex = 5
+        Me._optOp_0.Tag = "3320156"
+        Me._optOp_0.Text = "打开业务单据或文件时"
+        Me._optOp_0.UseVisualStyleBackColor = True
+        '
+        'chkAppMenu
+        '
+        Me.chkAppMenu.AutoSize = True
+        Me.chkAppMenu.Location = New System.Drawing.Point(41, 108)
+        Me.chkAppMenu.Name = "chkAppMenu"
+        Me.chkAppMenu.Size = New System.Drawing.Size(108, 16)
+        Me.chkAppMenu.TabIndex = 4
+        Me.chkAppMenu.Tag = "3320160"
+        Me.chkAppMenu.Text = "应用到组合菜单"
+        Me.chkAppMenu.UseVisualStyleBackColor = True
+        '
+        'chkAppHide
+        '
+        Me.chkAppHide.AutoSize = True
+        Me.chkAppHide.Location = New System.Drawing.Point(41, 85)
+        Me.chkAppHide.Name = "chkAppHide"
+        Me.chkAppHide.Size = New System.Drawing.Size(96, 16)
+        Me.chkAppHide.TabIndex = 3
+        Me.chkAppHide.Tag = "3320159"
+        Me.chkAppHide.Text = "关闭时隐藏"
+        Me.chkAppHide.UseVisualStyleBackColor = True
+        '
+        'TabPage2
+        '
+        Me.TabPage2.Controls.Add(Me.grd)
+        Me.TabPage2.Location = New System.Drawing.Point(4, 22)
+        Me.TabPage2.Name = "TabPage2"
+        Me.TabPage2.Padding = New System.Windows.Forms.Padding(3)
+        Me.TabPage2.Size = New System.Drawing.Size(519, 137)
+        Me.TabPage2.TabIndex = 1
+        Me.TabPage2.Text = "任务作用域"
+        Me.TabPage2.UseVisualStyleBackColor = True
+        '
+        'grd
+        '
+        Me.grd.AllowUserToAddRows = False
+        Me.grd.AllowUserToDeleteRows = False
+        DataGridViewCellStyle1.BackColor = System.Drawing.Color.FromArgb(CType(CType(224, Byte), Integer), CType(CType(224, Byte), Integer), CType(CType(224, Byte), Integer))
+        Me.grd.AlternatingRowsDefaultCellStyle = DataGridViewCellStyle1
+        Me.grd.AutoSort = True
+        Me.grd.BackgroundColor = System.Drawing.SystemColors.Window
+        Me.grd.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
+        Me.grd.ChkMultiSelect = False
+        Me.grd.ClipboardCopyMode = System.Windows.Forms.DataGridViewClipboardCopyMode.Disable
+        DataGridViewCellStyle2.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter
+        DataGridViewCellStyle2.BackColor = System.Drawing.SystemColors.Control
+        DataGridViewCellStyle2.Font = New System.Drawing.Font("宋体", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(134, Byte))
+        DataGridViewCellStyle2.ForeColor = System.Drawing.SystemColors.WindowText
+        DataGridViewCellStyle2.SelectionBackColor = System.Drawing.SystemColors.Highlight
+        DataGridViewCellStyle2.SelectionForeColor = System.Drawing.SystemColors.HighlightText
+        Me.grd.ColumnHeadersDefaultCellStyle = DataGridViewCellStyle2
+        Me.grd.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
+        Me.grd.EditMode = System.Windows.Forms.DataGridViewEditMode.EditOnEnter
+        Me.grd.ImageValue = Nothing
+        Me.grd.Location = New System.Drawing.Point(7, 7)
+        Me.grd.MultiSelectChecked = False
+        Me.grd.Name = "grd"
+        DataGridViewCellStyle3.BackColor = System.Drawing.SystemColors.Control
+        DataGridViewCellStyle3.Font = New System.Drawing.Font("宋体", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(134, Byte))
+        DataGridViewCellStyle3.ForeColor = System.Drawing.SystemColors.WindowText
+        DataGridViewCellStyle3.SelectionBackColor = System.Drawing.SystemColors.Highlight
+        DataGridViewCellStyle3.SelectionForeColor = System.Drawing.SystemColors.HighlightText
+        Me.grd.RowHeadersDefaultCellStyle = DataGridViewCellStyle3
+        Me.grd.RowHeadersWidth = 30
+        DataGridViewCellStyle4.BackColor = System.Drawing.SystemColors.Window
+        Me.grd.RowsDefaultCellStyle = DataGridViewCellStyle4
+        Me.grd.RowTemplate.Height = 23
+        Me.grd.RowTemplate.Resizable = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.grd.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
+        Me.grd.Size = New System.Drawing.Size(506, 124)
+        Me.grd.TabIndex = 0
+        Me.grd.Value = Nothing
+        Me.grd.ValueIsIcon = False
+        '
+        'TabPage3
+        '
+        Me.TabPage3.Controls.Add(Me.chkUseIsNull)
+        Me.TabPage3.Location = New System.Drawing.Point(4, 22)
+        Me.TabPage3.Name = "TabPage3"
+        Me.TabPage3.Size = New System.Drawing.Size(519, 137)
+        Me.TabPage3.TabIndex = 2
+        Me.TabPage3.Tag = "3100345"
+        Me.TabPage3.Text = "规则"
+        Me.TabPage3.UseVisualStyleBackColor = True
+        '
+        'chkUseIsNull
+        '
+        Me.chkUseIsNull.AutoSize = True
+        Me.chkUseIsNull.Checked = True
+        Me.chkUseIsNull.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.chkUseIsNull.Location = New System.Drawing.Point(19, 17)
+        Me.chkUseIsNull.Name = "chkUseIsNull"
+        Me.chkUseIsNull.Size = New System.Drawing.Size(192, 16)
+        Me.chkUseIsNull.TabIndex = 0
+        Me.chkUseIsNull.Tag = "3100396"
+        Me.chkUseIsNull.Text = "使用““IsNull()””对默认值进行转换"
+        Me.chkUseIsNull.UseVisualStyleBackColor = True
+        '
+        'btnOk
+        '
+        Me.btnOk.Location = New System.Drawing.Point(380, 210)
+        Me.btnOk.Name = "btnOk"
+        Me.btnOk.Size = New System.Drawing.Size(75, 23)
+        Me.btnOk.TabIndex = 4
+        Me.btnOk.Tag = "888"
+        Me.btnOk.Text = "确定"
+        Me.btnOk.UseVisualStyleBackColor = True
+        '
+        'btnCancel
+        '
+        Me.btnCancel.Location = New System.Drawing.Point(461, 210)
+        Me.btnCancel.Name = "btnCancel"
+        Me.btnCancel.Size = New System.Drawing.Size(75, 23)
+        Me.btnCancel.TabIndex = 5
+        Me.btnCancel.Tag = "999"
+        Me.btnCancel.Text = "取消"
+        Me.btnCancel.UseVisualStyleBackColor = True
+        '
+        'frmDgn_RuleInsSysDTBatch
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(552, 240)
+        Me.Controls.Add(Me.btnCancel)
+        Me.Controls.Add(Me.btnOk)
+        Me.Controls.Add(Me.tabs)
+        Me.Controls.Add(Me.chkAdvanced)
+        Me.Controls.Add(Me.chkWorkFlowTask)
+        Me.Controls.Add(Me.chkTriggers)
+        Me.Name = "frmDgn_RuleInsSysDTBatch"
+        Me.tabs.ResumeLayout(False)
+        Me.TabPage1.ResumeLayout(False)
+        Me.TabPage1.PerformLayout()
+        Me.TabPage2.ResumeLayout(False)
+        CType(Me.grd, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.TabPage3.ResumeLayout(False)
+        Me.TabPage3.PerformLayout()
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents chkTriggers As System.Windows.Forms.CheckBox
+    Friend WithEvents chkWorkFlowTask As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAdvanced As System.Windows.Forms.CheckBox
+    Friend WithEvents tabs As System.Windows.Forms.TabControl
+    Friend WithEvents TabPage1 As System.Windows.Forms.TabPage
+    Friend WithEvents TabPage2 As System.Windows.Forms.TabPage
+    Friend WithEvents grd As ocx11.MyGrid
+    Friend WithEvents btnOk As System.Windows.Forms.Button
+    Friend WithEvents btnCancel As System.Windows.Forms.Button
+    Friend WithEvents TabPage3 As System.Windows.Forms.TabPage
+    Friend WithEvents chkUseIsNull As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAppMenu As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAppHide As System.Windows.Forms.CheckBox
+    Friend WithEvents _optOp_2 As System.Windows.Forms.CheckBox
+    Friend WithEvents _optOp_1 As System.Windows.Forms.CheckBox
+    Friend WithEvents _optOp_0 As System.Windows.Forms.CheckBox
+End Class

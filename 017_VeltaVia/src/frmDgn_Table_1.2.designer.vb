@@ -1,0 +1,4 @@
+Partial Class frmDgn_Table_1
+    Inherits BaseDialogForm
+
+End Class

@@ -1,0 +1,51 @@
+Partial Class frmDgn_Tables
+    Inherits VeltaVia.BaseDialogForm
+
+    Private WithEvents create As System.Windows.Forms.ToolStripButton
+    Private WithEvents _tb_Button19 As System.Windows.Forms.ToolStripSeparator
+    Private WithEvents save As System.Windows.Forms.ToolStripButton
+    Private WithEvents txtTableName As System.Windows.Forms.TextBox
+    Private WithEvents chkCreated As System.Windows.Forms.CheckBox
+    Private WithEvents cboStyle As Ocx11.MyCbo
+    Private WithEvents chkExtDown As System.Windows.Forms.CheckBox
+    Private WithEvents chkExtRight As System.Windows.Forms.CheckBox
+    Private WithEvents Label2 As System.Windows.Forms.Label
+    Private WithEvents Label3 As System.Windows.Forms.Label
+    Private WithEvents Frame3 As System.Windows.Forms.GroupBox
+    Private WithEvents Frame2 As System.Windows.Forms.GroupBox
+    Private WithEvents Label1 As System.Windows.Forms.Label
+    Private WithEvents _fraTab_0 As System.Windows.Forms.Panel
+    Private WithEvents _tabs_TabPage0 As System.Windows.Forms.TabPage
+    Private WithEvents lblTabName As System.Windows.Forms.Label
+    Private WithEvents grdFld As Ocx11.MyGrid
+    Private WithEvents _tabs_TabPage1 As System.Windows.Forms.TabPage
+    Private WithEvents grdTable As Ocx11.MyGrid
+    Private WithEvents Label21 As System.Windows.Forms.Label
+    Private WithEvents _tabs_TabPage2 As System.Windows.Forms.TabPage
+    Private WithEvents Line2 As System.Windows.Forms.Label
+    Private WithEvents _Image1_1 As System.Windows.Forms.PictureBox
+    Private WithEvents _Label8_1 As System.Windows.Forms.Label
+    Private WithEvents _fraTab_3 As System.Windows.Forms.Panel
+    Private WithEvents _tabs_TabPage3 As System.Windows.Forms.TabPage
+    Private WithEvents _cboOrdNo_1 As Ocx11.MyCbo
+    Private WithEvents _cboOrdType_1 As Ocx11.MyCbo
+    Private WithEvents _cboOrdNo_2 As Ocx11.MyCbo
+    Private WithEvents _cboOrdType_2 As Ocx11.MyCbo
+    Private WithEvents _cboOrdNo_3 As Ocx11.MyCbo
+    Private WithEvents _cboOrdType_3 As Ocx11.MyCbo
+    Private WithEvents Line1 As System.Windows.Forms.Label
+    Private WithEvents _Label7_0 As System.Windows.Forms.Label
+    Private WithEvents _Label7_1 As System.Windows.Forms.Label
+    Private WithEvents _Label7_2 As System.Windows.Forms.Label
+    Private WithEvents _Image1_0 As System.Windows.Forms.PictureBox
+    Private WithEvents _Label8_0 As System.Windows.Forms.Label
+    Private WithEvents _fraTab_4 As System.Windows.Forms.Panel
+    Private WithEvents _tabs_TabPage4 As System.Windows.Forms.TabPage
+    Private WithEvents tabs As System.Windows.Forms.TabControl
+    Private WithEvents tv As Ocx11.MyTree
+    Private WithEvents imlTreeIcons As System.Windows.Forms.ImageList
+    Private WithEvents Image1 As System.Windows.Forms.PictureBox
+    Private WithEvents Label7 As System.Windows.Forms.Label
+    Private WithEvents Label8 As System.Windows.Forms.Label
+    Private WithEvents cboGrpNo As Ocx11.MyCbo
+End Class

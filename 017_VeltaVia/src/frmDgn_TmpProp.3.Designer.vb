@@ -1,0 +1,50 @@
+Partial Class frmDgn_TmpProp
+    Inherits BaseDialogForm
+
+    Private WithEvents chkWebFillable As System.Windows.Forms.CheckBox
+    Private WithEvents btnExp As System.Windows.Forms.Button
+    Private WithEvents chkLockExp As System.Windows.Forms.CheckBox
+    Private WithEvents rboStaticReport As System.Windows.Forms.RadioButton
+    Private WithEvents rboAccount As System.Windows.Forms.RadioButton
+    Private WithEvents rboForm As System.Windows.Forms.RadioButton
+    Private WithEvents rboAccountMonth As System.Windows.Forms.RadioButton
+    Private WithEvents rboNaturlyMonth As System.Windows.Forms.RadioButton
+    Private WithEvents cboCycle As Ocx11.MyCbo
+    Private WithEvents rboVer As System.Windows.Forms.RadioButton
+    Private WithEvents rboSaveToLocal As System.Windows.Forms.CheckBox
+    Private WithEvents rboQryOnly As System.Windows.Forms.CheckBox
+    Private WithEvents TabControl As System.Windows.Forms.TabControl
+    Private WithEvents Label1 As System.Windows.Forms.Label
+    Private WithEvents rboIsCAX As System.Windows.Forms.CheckBox
+    Private WithEvents btnProtect As System.Windows.Forms.Button
+    Private WithEvents chkNoPrompSave As System.Windows.Forms.CheckBox
+    Friend WithEvents ChkMakeThumbnail As System.Windows.Forms.CheckBox
+    Private WithEvents chkIgnoreFile As System.Windows.Forms.CheckBox
+    Friend WithEvents cmdLockDeleteExp As System.Windows.Forms.Button
+    Friend WithEvents lblDeleteMarkExpTip As System.Windows.Forms.Label
+    Friend WithEvents ChkLockDeleteExp As System.Windows.Forms.CheckBox
+    Friend WithEvents btnCpyAuthToOther As System.Windows.Forms.Button
+    Friend WithEvents grpPrint As System.Windows.Forms.GroupBox
+    Private WithEvents cboPntItem As Ocx11.MyCbo
+    Private WithEvents chkFbnPntBfSv As System.Windows.Forms.CheckBox
+    Private WithEvents chkSuccSvPntTip As System.Windows.Forms.CheckBox
+    Friend WithEvents chkProOnOpen As System.Windows.Forms.CheckBox
+    Friend WithEvents chkDisableExlEventWhenGetFinger As System.Windows.Forms.CheckBox
+    Friend WithEvents txtLockExp As System.Windows.Forms.RichTextBox
+    Friend WithEvents txtLockDeleteExp As System.Windows.Forms.RichTextBox
+    Private WithEvents tpgAdvanced As System.Windows.Forms.TabPage
+    Friend WithEvents grpFileType As System.Windows.Forms.GroupBox
+    Private WithEvents chkPdf As System.Windows.Forms.CheckBox
+    Private WithEvents chkExcel As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOnProCalculationFml As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOnProCalculationFmlUpd As System.Windows.Forms.CheckBox
+    Private WithEvents Label4 As System.Windows.Forms.Label
+    Private WithEvents txtInterval As System.Windows.Forms.NumericUpDown
+    Private WithEvents cboInterval As Ocx11.MyCbo
+    Private WithEvents chkTimingSave As System.Windows.Forms.CheckBox
+    Private WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents grpSaveFile As System.Windows.Forms.GroupBox
+    Friend WithEvents rdoNFS As RadioButton
+    Friend WithEvents rdoInheritNFS As RadioButton
+    Friend WithEvents rdoDB As RadioButton
+End Class

@@ -1,0 +1,12 @@
+using ESCore;
+
+/// <summary>
+/// List of repository settings objects.
+/// </summary>
+public class ESDms : BOList<ESDm>
+{
+	public ESDms()
+		: base()
+	{
+	}
+}

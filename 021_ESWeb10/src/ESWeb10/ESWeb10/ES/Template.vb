@@ -1,0 +1,426 @@
+Imports System.Xml
+Namespace ESWeb10.ESWeb10.ES
+Public Class Table
+    Private m_tableNode As XmlElement    '模板文件中,表节点
+    Public Shared MAIN_TABLE As Short = 1
+    Public Shared ROW_DEATIL_TABLE As Short = 2
+    Public Shared COL_DEATIL_TABLE As Short = 3
+    Public Shared CROSS_TABLE As Short = 4
+    Sub New(ByVal tableNode As XmlElement)
+        m_tableNode = tableNode
+    End Sub
+    Public ReadOnly Property tableCategory() As Short
+        Get
+            Return CShort(m_tableNode.GetAttribute("Type"))
+        End Get
+    End Property
+
+End Class
+Public Class Field
+    Private m_fieldTableNode As XmlElement    '字段节点的父节点:表节点
+    Private m_fieldNode As XmlElement        '模板文件中,字段节点
+    Private m_table As Table
+    Private m_fieldId As String
+    Private m_tabId As Integer
+    Public Shared PLAIN_FIELD As Short = 0
+    Public Shared CROSS_TABLE_ROW As Short = 1
+    Public Shared CROSS_TABLE_COLUMN As Short = 2
+
+    Sub New(ByVal templateRoot As XmlElement, ByVal fieldId As String)
+        m_fieldId = fieldId
+        ' Only the first Field under a Tab whose Id matches is used. If none matches, m_fieldNode
+        ' is Nothing and the next line throws.
+        m_fieldNode = templateRoot.SelectSingleNode("Tab/Field[@Id='" & fieldId & "']")
+        m_fieldTableNode = m_fieldNode.ParentNode
+        ' The table Id attribute is converted to Integer here, so a missing or non-numeric Id
+        ' throws.
+        m_tabId = m_fieldTableNode.GetAttribute("Id")
+    End Sub
+    Sub New(ByVal fieldNode As XmlElement)
+        m_fieldTableNode = fieldNode.ParentNode
+        m_fieldId = fieldNode.GetAttribute("Id")
+        m_fieldNode = fieldNode
+        m_tabId = m_fieldTableNode.GetAttribute("Id")
+    End Sub
+    Private Function isNothingOrEmpty(ByVal str As String) As Boolean
+        Return str Is Nothing Or str.Length = 0
+    End Function
+    ReadOnly Property tabId() As Integer
+        Get
+            Return m_tabId
+        End Get
+    End Property
+    ReadOnly Property parentTable() As Table
+        Get
+            ' The Table wrapper is built on first use and reused after that.
+            If m_table Is Nothing Then
+                m_table = New Table(m_fieldTableNode)
+            End If
+            Return m_table
+        End Get
+    End Property
+    ReadOnly Property tree() As String
+        Get
+            ' GetAttribute returns an empty string for an absent attribute, so absent and empty
+            ' both give Nothing.
+            If isNothingOrEmpty(m_fieldNode.GetAttribute("Tree")) Then
+                Return Nothing
+            Else
+                Return m_fieldNode.GetAttribute("Tree")
+            End If
+        End Get
+    End Property
+
+    ReadOnly Property tpara() As String
+        Get
+            If isNothingOrEmpty(m_fieldNode.GetAttribute("Tpara")) Then
+                Return Nothing
+            Else
+                Return m_fieldNode.GetAttribute("Tpara")
+            End If
+        End Get
+    End Property
+    ReadOnly Property coordinates() As String
+        '获取该字段的坐标,
+        '例如:
+        '第8行第1列的坐标为"8,1";
+        '第10行第2列的坐标为"10,2".
+        Get
+            ' The row comes from the parent element's "r" attribute minus one, and the column is
+            ' "C" as written. For example, r="9" and C="1" give "8,1". A missing "r" makes CDbl
+            ' throw.
+            Return CDbl(CType(m_fieldNode.ParentNode, XmlElement).GetAttribute("r")) - 1 & "," & m_fieldNode.GetAttribute("C")
+        End Get
+    End Property
+    ReadOnly Property coordinatesEx(Optional ByVal tId As Integer = 0) As String
+        '这个函数是对coordinates的补充对于扩展表,当需要获取任意一个副本上的字段坐标时要使用本函数.
+        Get
+            ' And and Or evaluate both sides, so fieldCategory and parentTable.tableCategory are
+            ' always both read. A missing Type attribute on either node throws.
+            If Me.fieldCategory = Field.PLAIN_FIELD And _
+               Me.parentTable.tableCategory = Table.MAIN_TABLE Then
+                Return Me.coordinates
+            ElseIf Me.fieldCategory = Field.CROSS_TABLE_ROW Or _
+                   Me.parentTable.tableCategory = Table.ROW_DEATIL_TABLE Then
+                ' With tId 0 or the field's own table, the short "r-1,C" form is returned. Any
+                ' other tId appends the clone offset, for example "8,1,3".
+                If tId = 0 OrElse m_tabId = tId Then
+                    Return CDbl(CType(m_fieldNode.ParentNode, XmlElement).GetAttribute("r")) - 1 & "," & m_fieldNode.GetAttribute("C")
+                Else
+                    Return CDbl(CType(m_fieldNode.ParentNode, XmlElement).GetAttribute("r")) - 1 & "," & _
+                            m_fieldNode.GetAttribute("C") & "," & m_fieldNode.GetAttribute("cloneC")
+                End If
+            ElseIf Me.fieldCategory = Field.CROSS_TABLE_COLUMN Or _
+                    Me.parentTable.tableCategory = Table.COL_DEATIL_TABLE Then
+                ' Column cases always carry cloneR. Another table's tId also appends cloneC,
+                ' giving four parts, for example "8,1,2,3".
+                If tId = 0 OrElse m_tabId = tId Then
+                    Return CDbl(CType(m_fieldNode.ParentNode, XmlElement).GetAttribute("r")) - 1 & "," & _
+                            m_fieldNode.GetAttribute("C") & "," & m_fieldNode.GetAttribute("cloneR")
+                Else
+                    Return CDbl(CType(m_fieldNode.ParentNode, XmlElement).GetAttribute("r")) - 1 & "," & _
+                            m_fieldNode.GetAttribute("C") & "," & m_fieldNode.GetAttribute("cloneR") & "," & m_fieldNode.GetAttribute("cloneC")
+                End If
+            Else
+                Return Me.coordinates
+            End If
+        End Get
+    End Property
+    ReadOnly Property fieldId() As String
+        '获取字段Id
+        Get
+            Return m_fieldId
+        End Get
+    End Property
+    ReadOnly Property fieldCategory() As Short
+        '获取字段类型
+        Get
+            Return CShort(m_fieldNode.GetAttribute("Type"))
+        End Get
+    End Property
+End Class
+End Namespace
+
+Namespace ESWeb10.ESWeb10
+Public Class xlField
+    Public fldId As Integer
+    Public FldName As String
+    Public LocalName As String 'FldName is Local
+    Public BaseType As CESEnum_BaseType
+    Public TimeFmt As String
+    Public LocType As String
+    Public sheetId As Integer
+    Public headMark As Integer
+    Public stdName As String       'base type
+    Public hasFormula As Boolean
+    Public notNull As Boolean
+    Public notNullPrompt As String
+    Public l As Integer
+    Public isLock As Boolean
+    Public isHidden As Boolean
+    Public linkType As Enum_LinkType
+    Public linkRtId As String
+    Public linkRtName As String
+    Public linkUrl As String
+    Public linkPara As String
+    Public linkEditMode As Integer
+    Public triggerRule As String
+    Public linkRtSql As String
+    Public linkRtAciU As Integer
+    Public stdObject     'for field std (c500 list)
+    Public TreeSeparateFill As Boolean
+    Public StdId As String            '如果自动填充值需要指定一个枚举的std值，可以通过设置此属性。注意，设置此属性时，StdType应设置为SpecEnumItem。
+    Public StdType As CESEnum_StdType
+    Public StdFilter As String
+    Public StdFilterSpec As String '用于repChange事件的过滤指定,这对于list放大显示时有意义
+    Public StdMia As Integer
+    Public ListFill As String         'used for list type of std, like c500 list,defined by sys user
+    Public NoClear As Boolean
+    Public isMerge As Boolean
+    Public mergeDependFld As Integer
+    Public multiSelList As Boolean
+    Public Parent As Object 'XlTable
+    Public EditStyle As editStyle
+    Private L0rng As New xlRng
+    Private m_Rng As New xlRng
+    Public m_oFldStdList As ESRtFldStds
+    Public opCondSpec As String 'used by grid,in fact,used for column
+    Public m_oFldIdBinds As ESRtFldStdBindList
+    Public isUrl As Boolean 'for esdatagrid Only
+    Public Is2dBarcode As Boolean
+    Public IsSignature As Boolean
+    Public InputFingerPrint As Boolean
+    Public RtnTypeOnFpMatched As CESEnum_RtnTypeOnFpMatched
+    Public RtnOnFpMatched As String
+    Public RtnOnFpMatchFail As String
+    Public ScopeOfFpMatch As CESEnum_ScopeOfFpMatch
+    Public RtfIdForFpMatch As Integer
+    Public FldMeanForFpMatch As CESEnum_FldMeanForFpMatch
+    Public TriggerAutoId As String
+    Public TriggerEncode As String
+    Public SpecialBaseType As Integer
+
+    Public Property rng0() As xlRng
+        Get
+            Return L0rng
+        End Get
+        Set(ByVal Value As xlRng)
+            Me.L0rng = Value
+        End Set
+    End Property
+    Property rng() As xlRng
+        Get
+            Return m_Rng
+        End Get
+        Set(ByVal Value As xlRng)
+            Me.m_Rng = Value
+        End Set
+    End Property
+    Friend Shared Function FieldLocalName(ByVal fieldIdValue As Integer) As String
+        Return "FLD" & fieldIdValue
+    End Function
+
+End Class
+Public Class xlTable
+    Private m_tabId As Integer 'tabid属性值
+    Public TabName As String    '表名
+    Private m_localName As String 'LocalName,tabName is Local
+    Public Style As CESEnum_TabStyle    '表类型
+    Public rng0 As New xlRng    '原始位置
+    Public rng As New xlRng     '扩展后的位置矩阵
+    Public RecNum0 As Integer
+    Public RecNum As Integer    '记录个数
+    Public iStep As Integer    '一个记录占几行
+    Public SheetId As Integer   '所在的工作表索引号
+    Public IsCross As Boolean
+    Private m_fields As New Collection 'xlFields
+    Private m_extDownward As Integer
+    Private m_extRightward As Integer
+    Public fldsList As String  '表域id集合
+    Public MaxRn As Integer     '最大可扩展行数
+    Public required As Boolean  '是否要求输入/扫描
+    Public Property tabId() As Integer
+        Get
+            Return m_tabId
+        End Get
+        Set(ByVal Value As Integer)
+            m_tabId = Value
+            ' Setting tabId overwrites LocalName with "Tab" plus the id. Set LocalName after tabId
+            ' to keep a different one. Collection keys ignore case, so "Tab5" matches the "TAB5"
+            ' built by TableLocalName.
+            m_localName = "Tab" & CStr(Value)
+        End Set
+    End Property
+    Public Property LocalName() As String
+        Get
+            Return m_localName
+        End Get
+        Set(ByVal Value As String)
+            m_localName = Value
+        End Set
+    End Property
+    Public ReadOnly Property fieldNum() As Integer
+        Get
+            Return Me.m_fields.Count
+        End Get
+    End Property
+    Public ReadOnly Property fld(ByVal indexBaseOneOrName) As xlField
+        Get
+            ' Any numeric value, including a string such as "3", is taken as a 1-based position
+            ' and not as a key.
+            If IsNumeric(indexBaseOneOrName) Then
+                Return CType(Me.m_fields.Item(indexBaseOneOrName), xlField)
+            ElseIf Me.m_fields.Contains(CStr(indexBaseOneOrName)) Then
+                Return CType(Me.m_fields.Item(indexBaseOneOrName), xlField)
+            End If
+            Return Nothing
+        End Get
+    End Property
+    Friend Sub AddField(ByVal field As xlField)
+        ' Fields are keyed by LocalName. Adding a second field with the same LocalName throws.
+        Me.m_fields.Add(field, field.LocalName, Nothing, Nothing)
+    End Sub
+
+    '为了在创建XBRL文档时能正确恢复表域的扩展,
+    Public Property ExtDownward() As Boolean
+        Get
+            Return (Me.m_extDownward = 1)
+        End Get
+        Set(ByVal Value As Boolean)
+            ' The flag is stored as 1 or 0, and only 1 reads back as True.
+            Me.m_extDownward = IIf(Value, 1, 0)
+        End Set
+    End Property
+    Public Property ExtRightward() As Boolean
+        Get
+            Return (Me.m_extRightward = 1)
+        End Get
+        Set(ByVal Value As Boolean)
+            Me.m_extRightward = IIf(Value, 1, 0)
+        End Set
+    End Property
+    Friend Shared Function TableLocalName(ByVal tableIdValue As Integer) As String
+        Return "TAB" & tableIdValue
+    End Function
+
+End Class
+Public Class xlTables
+    Private m_tables As New Collection
+
+    Public Function Count() As Integer
+        Return m_tables.Count
+    End Function
+    Public Sub Remove(ByVal index)
+        ' Removing a missing index is ignored.
+        On Error Resume Next
+        m_tables.Remove(index)
+    End Sub
+    Public Function exists(ByVal index) As Boolean
+        Dim tmp As xlTable
+        ' A failed lookup leaves tmp as Nothing, so exists returns False and does not throw.
+        On Error Resume Next
+        tmp = CType(m_tables.Item(index), xlTable)
+        If tmp Is Nothing Then
+            exists = False
+        Else
+            exists = True
+        End If
+    End Function
+    Public Function item(ByVal index) As xlTable
+        ' A missing index returns Nothing.
+        On Error Resume Next
+        item = CType(m_tables.Item(index), xlTable)
+    End Function
+    Public Sub Add(ByVal itm As xlTable)
+        On Error GoTo reDeclare
+        m_tables.Add(itm, itm.LocalName, Nothing, Nothing)
+        Exit Sub
+reDeclare:
+        ' Error 457 means the key is already in the collection. The retry with the same key fails
+        ' silently, so the table already stored is kept and itm is dropped. Other errors also end
+        ' the call without adding.
+        If Err.Number = 457 Then '重复声明错误
+            On Error Resume Next
+            m_tables.Add(itm, itm.LocalName, Nothing, Nothing)
+        End If
+    End Sub
+    Public Sub clear()
+        Dim index As Integer
+        On Error GoTo reDeclare
+        ' Removing from the end keeps the remaining indexes valid. Any error stops the loop
+        ' silently.
+        For index = m_tables.Count To 1 Step -1
+            m_tables.Remove(index)
+        Next
+        Exit Sub
+reDeclare:
+    End Sub
+    Public Function GetFld(ByVal rtfId As Integer) As xlField
+        Dim s_rfd_localName As String
+
+        ' The key is built the same way as xlField.FieldLocalName, "FLD" plus the id.
+        s_rfd_localName = "FLD" & rtfId
+        Return GetFld(s_rfd_localName)
+    End Function
+    Public Function ExistsFld(ByVal rtfId As Integer, Optional ByRef rttId As Integer = 0) As Boolean
+        Dim field As xlField
+        ' For id 0 the method returns before rttId is reset, so the caller's value is left
+        ' unchanged.
+        If rtfId = 0 Then Return False
+        rttId = 0
+        field = Me.GetFld(rtfId)
+        If Not field Is Nothing Then
+            rttId = TryCast(field.Parent, xlTable).tabId
+        End If
+        Return Not field Is Nothing
+    End Function
+    Public Function GetFld(ByVal localName As String) As xlField
+        Dim index As Integer
+        Dim table As xlTable
+        Dim field As xlField = Nothing
+        ' A numeric name is sent to the Integer overload, so "5" looks up "FLD5".
+        If IsNumeric(localName) Then
+            Return GetFld(CInt(localName))
+        End If
+        ' Tables are searched in the order they were added, and the first match wins.
+        For index = 1 To m_tables.Count
+            table = CType(m_tables.Item(index), xlTable)
+            field = table.fld(localName)
+            If Not field Is Nothing Then Return field
+        Next
+        Return field
+    End Function
+    Public Function GetIsMergeFldsOnRC(ByVal flag As String, ByVal ROrC As Integer) As String
+        'flag:"r",if ROrC indicate a Row,get the merged fld on this Row
+        '    "c",if ROrC indicate a Column,get the merged fld on this Column
+        'returns "," splited fldsList
+        Dim b As Boolean = False
+        Dim i As Integer
+        Dim field As xlField
+        Dim fieldList As String = ""
+        Dim table As xlTable
+        For Each table In m_tables
+            ' Only extended list tables with "r" and extended cross tables with "c" are scanned.
+            ' Any other flag returns an empty string.
+            If Not ((table.Style = CESEnum_TabStyle.ExtListTab AndAlso flag = "r") OrElse _
+                    (table.Style = CESEnum_TabStyle.ExtCrossTab AndAlso flag = "c")) Then Continue For
+            For i = 1 To table.fieldNum
+                field = table.fld(i)
+                If field.isMerge Then
+                    If flag = "r" Then
+                        ' The bounds are inclusive. With r1=4 and r2=6, rows 4, 5 and 6 all match.
+                        b = If(field.rng.r1 > ROrC OrElse field.rng.r2 < ROrC, False, True)
+                    Else
+                        b = If(field.rng.c1 > ROrC OrElse field.rng.c2 < ROrC, False, True)
+                    End If
+                    If b Then
+                        Call PubWeb.f_appItemToList(field.LocalName, fieldList, ",", True)
+                    End If
+                End If
+            Next
+        Next
+        Return fieldList
+    End Function
+
+End Class
+End Namespace

@@ -1,0 +1,28 @@
+Option Strict On
+Option Explicit On
+
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+
+Namespace GardaLia
+Public Class TreeViewEx
+	Inherits TreeView
+
+	''' <summary>
+	''' Nodes the tree creates itself become TreeNodeEx.
+	''' </summary>
+	Protected Overrides Function CreateNode() As TreeNode
+		Return New TreeNodeEx
+	End Function
+End Class
+
+Public Class TreeNodeEx
+	Inherits TreeNode
+
+	Protected Overrides Sub RenderPreText(ByVal writer As HtmlTextWriter)
+	    writer.AddAttribute("", Value)
+	    ' Must come before the base call, since queued attributes attach to the next tag written.
+	    MyBase.RenderPreText(writer)
+	End Sub
+End Class
+End Namespace

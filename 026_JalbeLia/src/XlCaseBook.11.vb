@@ -1,0 +1,489 @@
+Partial Friend Class XlCaseBook
+    Inherits XlBook
+
+    ''' <summary>
+    ''' Each "table.field" item of triggerAutoIds is merged into hTab as table -&gt; comma list of
+    ''' fields. For example, "T1.a,T1.b,T2.c" gives T1 -&gt; a,b and T2 -&gt; c. An item without "."
+    ''' fails on aOb(1).
+    ''' </summary>
+    Private Sub GetFldsAutoId(ByRef hTab As Dictionary(Of String, String), ByVal triggerAutoIds As String)
+        Dim aOb() As String
+        Dim aTrigger() As String, i As Integer
+        aTrigger = Split(triggerAutoIds, ",")
+        Dim sTable As String, sFld As String, sFlds As String
+        For i = 0 To UBound(aTrigger)
+            aOb = Split(aTrigger(i), ".")
+            sTable = aOb(0)
+            sFld = aOb(1)
+            If hTab.ContainsKey(sTable) Then
+                sFlds = hTab(sTable)
+                PubFunc.AppItemToList(sFld, sFlds, ",")
+
+                hTab(sTable) = sFlds
+            Else
+                hTab.Add(sTable, sFld)
+            End If
+        Next
+    End Sub
+
+    Private Sub ProcFldChangeForShareDoc(ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByVal oFld As XlField, _
+                                        ByVal oTab As XlTable, ByRef hFlds As HashSet(Of Integer))
+        'Share Doc
+        If Not hFlds Is Nothing AndAlso hFlds.Contains(oFld.fldId) Then
+            Exit Sub
+        End If
+
+        If Not hFlds Is Nothing Then
+            hFlds.Add(oFld.fldId)
+        End If
+
+        Dim oRng As New XlRng()
+
+        Dim curV As Object
+        ' Vertical tables and single cells queue only the top-left value as a 1x1 array, even when
+        ' r2 or c2 reach further; the range still spans r1..r2, c1..c2.
+        If (oTab.Style = CESEnum_TabStyle.ESTabStyle_Ver OrElse (r1 = r2 AndAlso c1 = c2)) Then
+            oRng.SetRng(r1, c1, r2, c2, oTab.SheetId)
+
+
+            Dim v(0, 0) As Object
+            v(0, 0) = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1)
+            curV = v
+
+        ElseIf ((oTab.Style = CESEnum_TabStyle.ESTabStyle_Hor OrElse (oTab.Style = CESEnum_TabStyle.ESTabStyle_MultiHorVer AndAlso oFld.headMark = 1))) Then
+            oRng.SetRng(r1, oFld.Rng.c1, r2, oFld.Rng.c2, oTab.SheetId)
+
+            Dim n As Integer
+            Dim vData As Object = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1, oRng.r2, oRng.c2)
+            ' getValue2 returns a 1-based array here, hence the i + 1 indexes.
+            n = vData.GetLength(0)
+
+            Dim i As Integer
+            Dim v(1, n - 1) As Object
+
+            For i = 0 To n - 1
+                ' Row 0 holds the 1-based record index within the field. A field starting at row 5
+                ' and edited from row 7 gives 3, 4, ...; row 1 holds the value of the range's
+                ' first column.
+                v(0, i) = r1 - oFld.Rng.r1 + i + 1
+                v(1, i) = vData(i + 1, 1)
+            Next
+
+            curV = v
+        ElseIf ((oTab.Style = CESEnum_TabStyle.ESTabStyle_HorVer OrElse (oTab.Style = CESEnum_TabStyle.ESTabStyle_MultiHorVer AndAlso oFld.headMark = 2))) Then
+
+            oRng.SetRng(oFld.Rng.r1, c1, oFld.Rng.r2, c2, oTab.SheetId)
+
+            Dim n As Object
+            Dim vData As Object = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1, oRng.r2, oRng.c2)
+            n = vData.GetLength(1)
+
+            Dim i As Integer
+            Dim v(1, n - 1) As Object
+
+            For i = 0 To n - 1
+                ' This is the transposed form of the horizontal case: record indexes count columns
+                ' from the field's c1.
+                v(0, i) = c1 - oFld.Rng.c1 + i + 1
+                v(1, i) = vData(1, i + 1)
+            Next
+            curV = v
+
+        ElseIf oTab.Style = CESEnum_TabStyle.ESTabStyle_MultiHorVer Then
+            oRng.SetRng(r1, c1, r2, c2, oTab.SheetId)
+
+            Dim n As Integer
+            Dim r, c As Integer
+            Dim vData As Object = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1, oRng.r2, oRng.c2)
+            r = vData.GetLength(0)
+            c = vData.GetLength(1)
+            n = r * c
+
+            Dim j As Integer, i As Integer, k As Integer
+            ' Rows 0-2 hold relative row, relative column and value, filled row by row. A 2x3
+            ' range gives n = 6 entries.
+            Dim v(2, n - 1) As Object
+
+            k = 0
+            For i = 0 To r - 1
+                For j = 0 To c - 1
+                    v(0, k) = r1 - oFld.Rng.r1 + i + 1
+                    v(1, k) = c1 - oFld.Rng.c1 + j + 1
+                    v(2, k) = vData(i + 1, j + 1)
+                    k += 1
+                Next
+            Next
+
+            curV = v
+
+        End If
+
+        Dim oUpd As New XlCaseBook.tUpdInfo()
+        oUpd.UpdOp = EnumUpdOp.UpdVal
+        oUpd.Rng = oRng
+        oUpd.Val = curV
+        oUpd.Bt = oFld.BaseType
+        oUpd.tSty = oTab.Style
+        oUpd.fId = oFld.fldId
+        ' The update is locked when LockSyncData is set or the top-left cell is locked.
+        oUpd.Lock = If(LockSyncData OrElse m_oOperator.GetCellLock(oRng.sheetIdx, oRng.r1, oRng.c1) = True, True, False)
+
+        m_oUpdStack.Add(oUpd)
+
+    End Sub
+
+    Friend Sub SheetChange(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByVal isSingleCell As Boolean)
+
+        Dim oTab As XlTable = Nothing, oFld As XlField = Nothing, tabSty As CESEnum_TabStyle = CESEnum_TabStyle.ESTabStyle_Ver
+        If Not CheckCellInFld(sheetId, r1, c1, r1, c1, oFld, tabSty, oTab) Then Exit Sub
+        Dim bHasValAndDisabled As Boolean = If(oFld Is Nothing, False, oFld.Status)
+        If Not bHasValAndDisabled Then Exit Sub
+
+        Dim hTabs As New Dictionary(Of String, String)
+        Dim hBarcodeTabs As New Dictionary(Of String, String)
+        Dim tabAutoId As String = "", tabBarcode As String = ""
+        If ((oFld.StdType = CESEnum_StdType.ESStdAcptSelNo OrElse oFld.StdType = CESEnum_StdType.ESStdAcptSelMult OrElse oFld.StdType = CESEnum_StdType.ESStdMultiList) AndAlso Not oFld.StdMia) _
+            OrElse (oFld.LinkType <> Enum_LinkType.NotLink AndAlso oFld.CtlType = EnumCtlType.CTLPIC_) OrElse oFld.CtlType = EnumCtlType.CTLPIC _
+            OrElse oFld.triggerAutoId <> "" OrElse (g_oHome.UseFingerPrint AndAlso oFld.InputFingerPrint) OrElse _
+            oFld.BaseType = CESEnum_BaseType.ESOneKeyInput OrElse (oFld.BaseType = CESEnum_BaseType.ESBarcode AndAlso oFld.m_oFldStdList.Count > 0 AndAlso Not oFld.m_oFldStdList.Item(0).BarcodeMia) OrElse oFld.locType <> CESEnum_LocType.NoLoc Then
+            Dim sV As String = m_oOperator.getValue2(sheetId, r1, c1)
+            ' Selection-only, linked-picture, fingerprint, one-key and barcode fields reject typed
+            ' edits: a changed value is written back to m_oActV, the value held before the edit.
+            If sV <> CStr(m_oActV) AndAlso ((Len(sV) > 0 AndAlso (oFld.StdType = CESEnum_StdType.ESStdAcptSelNo OrElse oFld.StdType = CESEnum_StdType.ESStdAcptSelMult OrElse oFld.StdType = CESEnum_StdType.ESStdMultiList OrElse oFld.StdType = CESEnum_StdType.ESStdTreeList) AndAlso Not oFld.StdMia) _
+                OrElse (oFld.LinkType <> Enum_LinkType.NotLink AndAlso oFld.CtlType = EnumCtlType.CTLPIC_) OrElse oFld.CtlType = EnumCtlType.CTLPIC _
+                OrElse (g_oHome.UseFingerPrint AndAlso (oFld.InputFingerPrint OrElse oFld.BaseType = CESEnum_BaseType.ESOneKeyInput)) OrElse oFld.BaseType = CESEnum_BaseType.ESBarcode) Then
+                If Not m_bOnGetFingerPrintValue Then
+                    ' Errors from the restore are ignored so that events are still re-enabled
+                    ' before the Exit Sub.
+                    On Error Resume Next
+                    'disable event to avoid recurse trigger
+                    Dim bEnableEvent As Boolean = DisableEvent()
+                    m_oOperator.setValue2(sheetId, r1, c1, m_oActV)
+
+                    If Len(sV) = 0 And (oFld.BaseType = CESEnum_BaseType.UNSearch OrElse oFld.LinkType <> Enum_LinkType.NotLink) Then
+                        m_oOperator.AddLink(sheetId, r1, c1, "", "")
+                    End If
+
+                    ' Events are re-enabled only when DisableEvent returned True, so a caller that
+                    ' had already disabled them keeps them off.
+                    If bEnableEvent Then EnableEvent()
+                    Exit Sub
+                End If
+            ElseIf Len(sV) > 0 And sV = CStr(m_oActV) And oFld.triggerAutoId = "" Then
+                Exit Sub
+            ElseIf Len(sV) = 0 Then '值为空时，熟循联想要清除
+                If oFld.BaseType = CESEnum_BaseType.UNSearch OrElse oFld.LinkType <> Enum_LinkType.NotLink Then
+                    m_oOperator.AddLink(sheetId, r1, c1, "", "")
+                End If
+            Else
+                '7818,清除联动的字段值
+                If oFld.locType <> CESEnum_LocType.NoLoc Then
+                    m_oOperator.setValue2(sheetId, r1, c1, "")
+                End If
+            End If
+        End If
+
+        Dim oRng As New XlRng, tabId_A As String = ""
+        ' For department-code fields marked BarcodeMia, a non-empty value is decoded as a barcode,
+        ' and the results are added to the trigger collections.
+        If oFld.StdType = CESEnum_StdType.ESMapDeptCode AndAlso oFld.m_oFldStdList.Count > 0 AndAlso oFld.m_oFldStdList.Item(0).BarcodeMia Then
+            Dim sV As String = m_oOperator.getValue2(sheetId, r1, c1)
+            If Len(sV) > 0 Then
+                DecodeBarcode("", r1, c1, oFld, Nothing, hTabs, tabAutoId, hBarcodeTabs, tabBarcode, sV)
+            End If
+        End If
+
+        If Not oFld.PropBinds Is Nothing AndAlso oFld.PropBinds.Count > 0 Then
+            Dim sV As String = m_oOperator.getValue2(sheetId, r1, c1)
+            ' Clearing a field that has property binds also deletes its file.
+            If String.IsNullOrEmpty(sV) Then FileDelete(oFld, sheetId, r1, c1)
+        End If
+
+        ' Ignore-character stripping applies only to general fields.
+        If oFld.StdType = CESEnum_StdType.ESStdGeneral Then
+            CheckIgnoreChar(sheetId, r1, c1, r2, c2, isSingleCell)
+        End If
+
+        '从d中取得绑定字典，曾字典，cellAddress,曾fld
+        GetTriggerObjs(oTab.LocalName, oFld, hTabs, tabAutoId, hBarcodeTabs, tabBarcode)
+
+        ' hFlds is shared by every call in this event, so each field id is queued at most once.
+        Dim hFlds As New HashSet(Of Integer)
+        If isSingleCell Then
+            oRng.SetRng(r1, c1, r2, c2, oTab.SheetId)
+            If EnableShareDoc Then
+                ProcFldChangeForShareDoc(r1, c1, r2, c2, oFld, oTab, hFlds)
+            End If
+        Else
+            Dim nStartR As Integer, nEndR As Integer, nStartC As Integer, nEndC As Integer
+            ' The first ProcFldChangeForShareDoc call and GetTriggerObjs call already covered the
+            ' field at r1,c1. The scan limits below skip that field's span: a horizontal table
+            ' whose field covers columns 3-4, pasted over columns 3-8, scans only columns 5-8 of
+            ' row r1.
+            If tabSty = CESEnum_TabStyle.ESTabStyle_Ver Then
+                oRng.SetRng(r1, c1, r2, c2, oTab.SheetId)
+                nStartR = r1
+                nEndR = r2
+                nStartC = c1
+                nEndC = c2
+            ElseIf tabSty = CESEnum_TabStyle.ESTabStyle_Hor Then
+                oRng.SetRng(r1, oFld.Rng.c1, r2, oFld.Rng.c2, oTab.SheetId)
+                nStartR = r1
+                nEndR = r1
+                nStartC = oFld.Rng.c2 + 1
+                nEndC = c2
+            ElseIf tabSty = CESEnum_TabStyle.ESTabStyle_HorVer Then
+                oRng.SetRng(oFld.Rng.r1, c1, oFld.Rng.r2, c2, oTab.SheetId)
+                nStartR = oFld.Rng.r2 + 1
+                nEndR = r2
+                nStartC = c1
+                nEndC = c1
+            Else
+                'ESMultiHorVer 
+                oRng.SetRng(Max(oFld.Rng.r1, r1), Max(oFld.Rng.c1, c1), Min(oFld.Rng.r2, r2), Min(oFld.Rng.c2, c2), oTab.SheetId)
+            End If
+
+            If EnableShareDoc Then
+                ProcFldChangeForShareDoc(r1, c1, r2, c2, oFld, oTab, hFlds)
+            End If
+
+            'foreach cell, get triggered
+            If tabSty <> CESEnum_TabStyle.ESTabStyle_MultiHorVer Then
+                Dim i As Integer, j As Integer
+                For i = nStartR To nEndR
+                    For j = nStartC To nEndC
+                        If CheckCellInFld(sheetId, i, j, i, j, oFld, tabSty, oTab) Then
+                            '从d中取得绑定字典，曾字典，cellAddress,曾fld
+                            GetTriggerObjs(oTab.LocalName, oFld, hTabs, tabAutoId, hBarcodeTabs, tabBarcode)
+                            If EnableShareDoc Then
+                                ' The full changed range is passed, not i,j. hFlds stops a field
+                                ' from being queued twice.
+                                ProcFldChangeForShareDoc(r1, c1, r2, c2, oFld, oTab, hFlds)
+                            End If
+                        End If
+                    Next
+                Next
+            End If
+        End If
+
+        CreTriggerObjs(hTabs, tabAutoId, hBarcodeTabs, tabBarcode, True, oRng, True)
+
+        If oFld.StdType = CESEnum_StdType.ESCellComb Then
+            Dim v As Object = m_oOperator.getValue2(sheetId, r1, c1)
+            If Not Equals(v, m_oActV) Then
+                m_oOperator.SetFormControlValue(sheetId, r1, c1)
+            End If
+        End If
+
+        m_oOperator.SetStyleOfFillPromptCell(sheetId, r1, c1, r2, c2, False)
+        ' m_oActV becomes the baseline for the next edit. The early exits above leave it
+        ' unchanged.
+        m_oActV = m_oOperator.getValue2(sheetId, r1, c1)
+
+    End Sub
+    ''' <summary>
+    ''' The whole check is best effort: any error is swallowed, and the edit continues.
+    ''' </summary>
+    Private Sub CheckIgnoreChar(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByVal isSingleCell As Boolean)
+        Try
+            Dim oTab As XlTable = Nothing, oFld As XlField = Nothing, tabSty As CESEnum_TabStyle = CESEnum_TabStyle.ESTabStyle_Ver
+            If Not CheckCellInFld(sheetId, r1, c1, r1, c1, oFld, tabSty, oTab) Then Exit Sub
+            Dim bHasValAndDisabled As Boolean = If(oFld Is Nothing, False, oFld.Status)
+            If Not bHasValAndDisabled Then Exit Sub
+            If isSingleCell Then
+                '获取文本的ignorechar值，然后设置cell的值
+                IgnoreChar(oFld, sheetId, r1, c1)
+            Else
+                Dim nStartR As Integer, nEndR As Integer, nStartC As Integer, nEndC As Integer
+                nStartR = r1
+                nEndR = r2
+                nStartC = c1
+                nEndC = c2
+                'foreach cell, get triggered
+                Dim i As Integer, j As Integer
+                ' On multi-cell edits each cell is checked on its own. Cells outside a field, or
+                ' whose field Status is False, are skipped.
+                For i = nStartR To nEndR
+                    For j = nStartC To nEndC
+                        If CheckCellInFld(sheetId, i, j, i, j, oFld, tabSty, oTab) Then
+                            bHasValAndDisabled = If(oFld Is Nothing, False, oFld.Status)
+                            If Not bHasValAndDisabled Then Continue For
+                            '获取文本的ignorechar值，然后设置cell的值
+                            IgnoreChar(oFld, sheetId, i, j)
+                        End If
+                    Next
+                Next
+            End If
+        Catch
+
+        End Try
+    End Sub
+    ''' <summary>
+    ''' IgnoreChar is a comma list. The tokens CHAR(10) and CHAR(32), in any case, remove line feeds
+    ''' and spaces. Any other token is removed literally, so a comma itself cannot be listed.
+    ''' </summary>
+    Private Sub IgnoreChar(ByVal fld As XlField, ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer)
+        If String.IsNullOrEmpty(fld.IgnoreChar) Then Return
+        Dim itemvalue As Object = m_oOperator.getValue2(sheetId, r1, c1)
+        Dim oldvalue As Object = itemvalue
+        Dim ss() As String = fld.IgnoreChar.Split(",")
+        Dim s As String
+        For Each s In ss
+            If s.ToUpper = "CHAR(10)" Then
+                itemvalue = itemvalue.ToString.Replace(vbLf, "")
+            ElseIf s.ToUpper = "CHAR(32)" Then
+                itemvalue = itemvalue.ToString.Replace(" ", "")
+            Else
+                itemvalue = itemvalue.ToString.Replace(s, "")
+            End If
+        Next
+        ' The cell is written only when stripping changed the value.
+        If oldvalue <> itemvalue Then
+            m_oOperator.setValue2(sheetId, r1, c1, itemvalue)
+        End If
+    End Sub
+    ''' <summary>
+    ''' The order is fixed: rules, then auto IDs with the rules triggered on those fields, then
+    ''' barcodes. The book is unprotected at most once. It is re-protected in Finally only if this
+    ''' call unprotected it.
+    ''' </summary>
+    Private Sub CreTriggerObjs(ByRef hTabs As Dictionary(Of String, String), ByVal autoIdTabs As String, _
+                               ByRef hBarcodeTabs As Dictionary(Of String, String), ByVal barcodeTabs As String, _
+                               Optional ByVal manualFill As Boolean = False, Optional ByVal manualFillRng As XlRng = Nothing, Optional ByVal triggerRule As Boolean = True)
+        Dim bUnProtect As Boolean = False
+
+        Try
+            ' Rules run only when the agent holds rules and triggerRule is True.
+            If Not m_oRuleAgent.IsEmpty Then
+                If triggerRule Then
+                    '7,8 执行规则
+                    If Not bUnProtect Then bUnProtect = UnProtectBook()
+                    Rule_Apply("", False, False, manualFill, manualFillRng, hTabs, autoIdTabs, hBarcodeTabs, barcodeTabs)
+                End If
+            End If
+
+            Dim sFlds As String
+            If hTabs.Count > 0 Then
+                sFlds = ModESClient.JoinHash(hTabs, ";", ":")
+                If Not String.IsNullOrEmpty(sFlds) Then
+                    If Not bUnProtect Then bUnProtect = UnProtectBook()
+                    '7,8 
+                    CreAutoIdByBindChg(sFlds, autoIdTabs, manualFill, manualFillRng)
+
+                    GetTriggerRulesOnFlds(sFlds, hTabs, autoIdTabs, hBarcodeTabs, barcodeTabs)
+                End If
+            End If
+
+            If hBarcodeTabs.Count > 0 Then
+                sFlds = ModESClient.JoinHash(hBarcodeTabs, ";", ":")
+                If Not String.IsNullOrEmpty(sFlds) Then
+                    If Not bUnProtect Then bUnProtect = UnProtectBook()
+                    '7,8 
+                    CreBarcodeByBindChg(sFlds, barcodeTabs, manualFill, manualFillRng)
+                End If
+            End If
+
+        Catch ex As Exception
+            ' Every failure reaches the caller as ESCustomedException with code -988.
+            Throw New ESCustomedException(ex.Message, -988)
+        Finally
+            If bUnProtect Then ProtectBook()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' This is the batch counterpart of SheetChange. It runs without a manual-fill range, so no
+    ''' range is used to find a destination table.
+    ''' </summary>
+    Sub FldsChanged(ByVal xlFlds As List(Of XlField))
+        Dim hTabs As New Dictionary(Of String, String), tabAutoId As String = ""
+        Dim hBarcodeTabs As New Dictionary(Of String, String), tabBarcode As String = ""
+        For Each f As XlField In xlFlds
+            Dim oTab As XlTable = f.Parent
+            GetTriggerObjs(oTab.LocalName, f, hTabs, tabAutoId, hBarcodeTabs, tabBarcode)
+        Next
+        CreTriggerObjs(hTabs, tabAutoId, hBarcodeTabs, tabBarcode, False, Nothing, True)
+
+    End Sub
+
+    ''' <summary>
+    ''' Table names are appended to autoIdTabs and barcodeTabs. Field lists are merged into hTabs
+    ''' and hBarcodeTabs per table.
+    ''' </summary>
+    Private Sub GetTriggerObjs(ByVal tabName As String, ByRef f As XlField, ByRef hTabs As Dictionary(Of String, String), ByRef autoIdTabs As String, _
+                               ByRef hBarcodeTabs As Dictionary(Of String, String), ByRef barcodeTabs As String, _
+                               Optional ByVal exceptDestTable As String = "")
+
+        '只取单个字段的trigger,其他的可以放在protected
+
+        With f
+            If Not String.IsNullOrEmpty(.triggerRule) Then
+                ' With exceptDestTable given, query rules that write into that table are dropped.
+                ' Rule ids missing from m_oRuleAll are dropped as well. Without it, triggerRule is
+                ' passed through unfiltered.
+                If Not String.IsNullOrEmpty(exceptDestTable) Then
+                    'ESS-7265【中端】修改计算过账日期的条件后，失去焦点，提示运行错误
+                    Dim sTrigger As String = ""
+                    Dim aTrigger() As String = .triggerRule.Split(",")
+                    For Each t As String In aTrigger
+                        If m_oRuleAll.ContainsKey(t) Then
+                            If TypeOf m_oRuleAll.Item(t) Is cRuleQry AndAlso DirectCast(m_oRuleAll.Item(t), cRuleQry).DestTabLocalName = exceptDestTable Then
+                                Continue For
+                            End If
+                            PubFunc.AppItemToList(t, sTrigger, ",")
+                        End If
+                    Next
+
+                    If Not String.IsNullOrEmpty(sTrigger) Then
+                        AppendTriggerRules(.fldId, sTrigger)
+                    End If
+
+                Else
+                    AppendTriggerRules(.fldId, .triggerRule)
+                End If
+            End If
+            If Not String.IsNullOrEmpty(.triggerAutoId) Then
+                GetFldsAutoId(hTabs, .triggerAutoId)
+                PubFunc.AppItemToList(tabName, autoIdTabs, ",")
+            End If
+            If Not String.IsNullOrEmpty(.triggerBarcode) Then
+                GetFldsAutoId(hBarcodeTabs, .triggerBarcode)
+                PubFunc.AppItemToList(tabName, barcodeTabs, ",")
+            End If
+        End With
+    End Sub
+
+    ''' <summary>
+    ''' Every vertical table is copied to the local store. Other tables are copied only when tabs
+    ''' names them, and only the ones a manual fill writes into are treated as destination tables.
+    ''' The barcodes are created after that.
+    ''' </summary>
+    Private Sub CreBarcodeByBindChg(ByVal flds As String, ByVal tabs As String, Optional ByVal manualFill As Boolean = False, Optional ByRef manualFillRng As XlRng = Nothing)
+        Dim i As Integer
+        Dim oTab As XlTable
+        Dim bInDestTab As Boolean
+        ' m_oXlTabs is indexed from 1.
+        For i = 1 To m_oXlTabs.Count
+            oTab = m_oXlTabs.Item(i)
+            If oTab.Style = CESEnum_TabStyle.ESTabStyle_Ver Then
+                Xl_2_localDb_1(oTab, "", False)
+            ElseIf InStr(1, tabs, oTab.LocalName) > 0 Then
+                bInDestTab = False
+                If manualFill Then
+                    bInDestTab = Rule_rngInDestTab_(manualFillRng, oTab)
+                End If
+                If Not Xl_2_localDb_nx(oTab, "", bInDestTab, manualFillRng, False, False) Then
+                    Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
+                End If
+            End If
+        Next
+
+        GetFldSize(flds)
+        If Not g_oEMnew.CreBarcode(m_sKk, m_sRtId, m_iWftId, m_sRcId, flds) Then
+            Err.Raise(g_oEMnew.ErrNumber, , g_oEMnew.ErrDescription)
+        End If
+        ClrBarCodes(flds, manualFill, manualFillRng)
+        ShowBarcodes()
+    End Sub
+
+End Class

@@ -1,0 +1,47 @@
+using CLDBCommon;
+using System.Collections.Generic;
+
+namespace CASDBWrapperLib
+{
+    public class CESType_DelStep
+    {
+        public bool HasCond;
+        public string CondExp = "";
+        public string CondSpec = "";
+        public string RtId = "";
+        public int StepNo;
+        internal int _rRow = 0;
+    }
+
+    public class ESDelTask : ESAutoTask
+    {
+        public ESDelTask()
+        {
+            TaskType = CESEnum_AutoTaskType.DelData;
+        }
+
+        // 删除数据的步骤
+        public List<CESType_DelStep> Steps
+        {
+            get { return _steps; }
+        }
+
+        // 有多少个步骤
+        public int StepCount
+        {
+            get { return _steps.Count; }
+        }
+
+        public CESType_DelStep Step(int i)
+        {
+            if (_steps.Count > i)
+            {
+                return _steps[i];
+            }
+            return null;
+        }
+
+        private List<CESType_DelStep> _steps = new List<CESType_DelStep>();
+    }
+    public class ESDelTasks : BOList<ESDelTask> { }
+}

@@ -1,0 +1,7 @@
+using System.Data.Common;
+using CLDBCommon;
+
+////-------------------colums---------//
+public class DDColumns : BOList<CESType_DDColumn>
+{
+}

@@ -1,0 +1,6 @@
+using System.Data.Common;
+using CLDBCommon;
+
+namespace ES.BusinessObject
+{
+}

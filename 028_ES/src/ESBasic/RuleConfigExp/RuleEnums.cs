@@ -1,0 +1,406 @@
+namespace ESBasic.RuleConfigExp
+{
+    /// <summary>
+    /// Values follow position with esDTypeNone at 0, the default. Adding a member anywhere but the
+    /// end renumbers every later one.
+    /// </summary>
+    public enum Enum_ExpDataType
+    {
+        esDTypeNone,
+        esDTypeNum,
+        esDTypeString,
+        esDTypeDate,
+        esDTypeLogic,
+        esDTypeVar,
+        esDTypePic,
+        esDTypeLink,
+        esDTypeNText,
+        esDTypeComplex,
+        esDTypeComplex_Char,
+        esDTypeFpTmp,
+        esDTypeBoolean,
+    }
+
+    /// <summary>
+    /// normal is 0, so a default or unset value reads as normal, not isNull.
+    /// </summary>
+    public enum Enum_FldValueState
+    {
+        normal,
+        isNull,
+        plainText,
+    }
+
+    public enum Enum_FuncOpType
+    {
+        unknown,
+        fill,
+        dataQuery,
+        stdQry,
+    }
+
+    public enum Enum_LinkType
+    {
+        enolink,
+        eLinkToRt,
+        eLinkToURL,
+        eLinkOptionalRt,
+        eLinkToNetDisk,
+    }
+
+    public enum Enum_ListApplyTo
+    {
+        FormList,
+        DetailList,
+        StdList,
+    }
+
+    public enum Enum_ListItemType
+    {
+        general,
+        pic,
+        Phone,
+        Description,
+        Features,
+        Price,
+        OldPrice,
+        AmountChange,
+        Ttitle,
+        NewForm,
+        Grid,
+    }
+
+    public enum Enum_MbFldUseType
+    {
+        Default,
+        ListFilter,
+        Total,
+        ListFilterText,
+    }
+
+    public enum Enum_MbInventoryItemAdvShowType
+    {
+        isField,
+        isSplitLine,
+        isTextTile,
+        isChart,
+        isSysVar,
+    }
+
+    public enum Enum_MbInventoryMultiFldArrange
+    {
+        titleDesc,
+        singleRow,
+        multiLine,
+    }
+
+    public enum Enum_MbInventoryShowType
+    {
+        Normal,
+        Grid,
+        Map,
+        Adv,
+    }
+
+    public enum Enum_MbLinkType
+    {
+        Rt,
+        Qry,
+    }
+
+    public enum Enum_MbListItemMode
+    {
+        BindTableFld,
+        BindSysVar,
+        Const,
+        Custom,
+    }
+
+    public enum Enum_MbListShowType
+    {
+        Normal,
+        Map,
+        LoopPic,
+    }
+
+    /// <summary>
+    /// Numbering starts at 1, so default(Enum_ParamType) matches no member. esParamProcParams is
+    /// 11.
+    /// </summary>
+    public enum Enum_ParamType
+    {
+        esParamRcId = 1,
+        esParamTaskName,
+        esParamToday,
+        esParamNow,
+        esParamUser,
+        esParamInputVar,
+        esParamRtfId,
+        esParamUserId,
+        esParamAppId,
+        esParamWebApiBody,
+        esParamProcParams,
+    }
+
+    public enum Enum_RangeFldTitlePos
+    {
+        sys,
+        top,
+        left,
+        hide,
+    }
+
+    public enum Enum_RangeShowType
+    {
+        MainTabFldExpanded,
+        MainTabFlds,
+        DetailTabShowFlds,
+        DetailTabExpanded,
+        DetailTabShowList,
+    }
+
+    public enum Enum_RuleFillOp
+    {
+        esFillOpSetVal,
+        esFillOpSetOption,
+        esFillOpSetFormula,
+        esFillOpMatchWith,
+        esFillOpEditOption,
+    }
+
+    /// <summary>
+    /// The first eighteen members run 0 to 17 by position, so reordering them changes their
+    /// numbers.
+    /// </summary>
+    public enum Enum_RuleType
+    {
+        eRuleQry,
+        eRuleUpd,
+        eRuleNewCase,
+        eRuleInsDetail,
+        eRuleDelDetail,
+        eRuleSms,
+        eRuleMail,
+        eRuleDelCase,
+        eRuleQrySimple,
+        eRuleCaxQry,
+        eRuleCaxWriter,
+        eRuleMessage,
+        eRuleNewWord,
+        eRuleWebApiReader,
+        eRuleWebApiWriter,
+        eRuleUser,
+        eRuleProcedureQry,
+        eRuleProcedureExec,
+        /// <summary>
+        /// The explicit 20 leaves 18 and 19 unnamed. eWiFlowCon is 21 and eWiFldAclAdv is 22.
+        /// </summary>
+        eRuleExecCon = 20,
+        eWiFlowCon,
+        eWiFldAclAdv,
+        /// <summary>
+        /// This jumps to 30, so 23 to 29 name no member.
+        /// </summary>
+        eLockExp = 30,
+    }
+
+    public enum Enum_ScenarioLayout
+    {
+        inherit,
+        leftright,
+        updown,
+    }
+
+    public enum Enum_ScenarioShowType
+    {
+        page,
+        tab,
+        normal,
+    }
+
+    public enum Enum_ScenarioType
+    {
+        Readonly,
+        FillRc,
+        WorkFlow,
+        PrintStyle,
+        Default,
+    }
+
+    /// <summary>
+    /// The member names are SQL Server object type codes, so ToString() yields the code itself, for
+    /// example "FN".
+    /// </summary>
+    public enum Enum_SqlObjectType
+    {
+        P,
+        FN,
+        TF,
+        IF,
+    }
+
+    /// <summary>
+    /// Numbering starts at 3, so eAciC to eAciUnlock run 3 to 13 and 0 to 2 name no member.
+    /// </summary>
+    public enum Enum_TmpAcl
+    {
+        eAciC = 3,
+        eAciU,
+        eAciD,
+        eAciR,
+        eAciPrt,
+        eAciSaveLocal,
+        eAciExport,
+        eAciW,
+        eAciOper,
+        eAciDgn,
+        eAciUnlock,
+    }
+
+    public enum Enum_TransType
+    {
+        noTrans,
+        DirectReplace,
+        Trans,
+        /// <summary>
+        /// This is set to 4, so 3 names no member.
+        /// </summary>
+        TransOnDBMS = 4,
+    }
+
+    public enum Enum_URecType
+    {
+        /// <summary>
+        /// Numbering starts at 1, so eRecAppDesign is 6 and 0 names no member.
+        /// </summary>
+        eRecTmpOpen = 1,
+        eRecTmpCopyAuthFm,
+        eRecTmpNewCase,
+        eRecTmpLink,
+        eRecQryOpen,
+        eRecAppDesign,
+    }
+
+    public enum Enum_esExpUseFor
+    {
+        esExpUseForUnknow,
+        esLockExp,
+        esNoticeWhere,
+        esRuleWhere,
+        esRuleFill,
+        esURuleWhere,
+        esURuleFill,
+        esStdWhere,
+        esExecCon,
+        esWfCon,
+        esFilterOnCase,
+        esViewFill,
+        esViewWhere,
+        esWiFldAcl,
+        esQryWhere,
+        eslockDeleteExp,
+        esSync,
+        esHidExp,
+        esWebApiFill,
+        esRuleProcParams,
+        esExpInAttchFld,
+    }
+
+    public enum Enum_esRuleOp
+    {
+        eFill_Manual,
+        eFill_Auto,
+        eFill_New,
+        eFill_Upd,
+        eFill_ReadOnly,
+        eFill_PreSave_new,
+        eFill_Upd_tempSaveed,
+        eFill_PreSave_upd,
+        eFill_Interval,
+        /// <summary>
+        /// This restarts at 0, so eSave_FstSave to eReturnWi reuse 0 to 8. eSave equals eFill_Auto
+        /// and eReturnWi equals eFill_Interval. Only eDisabled, 9, is unique, and ToString() on a
+        /// shared number may return either name.
+        /// </summary>
+        eSave_FstSave = 0,
+        eSave,
+        eDel,
+        eSave_preUpd,
+        eUpd_Manual,
+        eUpd_Auto,
+        eExport,
+        ePrint,
+        eReturnWi,
+        eDisabled,
+    }
+
+    public enum Enum_esSysStd
+    {
+        esCurrentDate = 1,
+        esCurrentDateTime,
+        esUserDeptId,
+        esUserDept,
+        esuserOrg,
+        esuserName,
+        esCboDept,
+        esCboRole,
+        esCboUser,
+        esUserLogin,
+        esDeptFullName,
+        esUserOrgFullName,
+        esUserDisp,
+        esUserMobilePhone,
+        esUserAgentName,
+        esUserWorkDept,
+        /// <summary>
+        /// This jumps from esUserWorkDept, 16, to 21, leaving 17 to 20 unnamed.
+        /// </summary>
+        esUserNameOrAgentName = 21,
+    }
+
+    public enum Enum_expOptFlag
+    {
+        esRttsInThisRpt,
+        esDataTable,
+        esInput,
+        esOther,
+    }
+
+    public enum FldPropType
+    {
+        FileName,
+        FileExt,
+        FileLength,
+        UpdateTime,
+        MD5,
+        Base64,
+        Longitude,
+        Latitude,
+        FileFromUrl,
+    }
+
+    public enum MbMenuType
+    {
+        Page,
+        Outerlink,
+        Res,
+    }
+
+    public enum MbRangeType
+    {
+        Txt,
+        Grp,
+        /// <summary>
+        /// KPI is 3, so 2 is unnamed and Pics ends at 11.
+        /// </summary>
+        KPI = 3,
+        Todo,
+        Recent,
+        DataList,
+        LoopPlay,
+        Video,
+        Audio,
+        DashBoard,
+        Pics,
+    }
+}

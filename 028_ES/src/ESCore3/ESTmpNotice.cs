@@ -1,0 +1,48 @@
+using System.Data;
+using CLDBCommon;
+using CLDBDAO;
+namespace ESCore3
+{
+    /// <summary>
+    /// Notice rule item. Its text fields start as empty strings, not null.
+    /// </summary>
+    public class ESTmpNotice : BOItem
+    {
+        #region Members
+        public string RtId = "";   //Rule Template Id
+        public string RtName = "";  //Template Name
+        public string Expr = "";   //condition
+        /// <summary>
+        /// Copies Expr into tep and sets ExistsInDB to true.
+        /// </summary>
+        internal override void __n280381b4c8703632d91e387f()
+        {
+            tep=Expr;
+            ExistsInDB = true;
+        }
+        internal string tep = "";
+        public string Spec = "";
+        public int AppId;   //alert application Id
+        public string Db = "";
+        public bool ExpHasSysDate;
+        public bool HasEndTime;
+        public int ValidDays = 0;
+
+        #endregion
+
+        #region Constructor
+
+        public ESTmpNotice()
+        {
+
+        }
+
+        #endregion
+
+    }
+
+    public class ESTmpNotices : BOList<ESTmpNotice>
+    {
+
+    }
+}

@@ -1,0 +1,109 @@
+using System.Collections;
+using System.Collections.Generic;
+using CLDBCommon;
+using CLSqlDbExec;
+
+/// <summary>
+/// Holds one department's extra attribute values, keyed by DeptId.
+/// </summary>
+public class CESType_DeptAddProp
+{
+    public int DeptId;
+    /// <summary>
+    /// 部门附加属性值的容器
+    /// </summary>
+    public Hashtable List = new Hashtable();
+}
+
+/// <summary>
+/// Department record with tree position, ordering and extra attributes.
+/// </summary>
+public class ESDept : BOItem
+{
+    /// <summary>
+    /// ESDepartMent对象的Id
+    /// </summary>
+    public int Id { get; set; }
+    /// <summary>
+    /// 部门编号
+    /// </summary>
+    public string No { get; set; }
+    /// <summary>
+    /// 部门名称
+    /// </summary>
+    public string Name { get; set; }
+    /// <summary>
+    /// 部门全称（含所有上级部门）
+    /// </summary>
+    public string FullName { get; set; }
+    /// <summary>
+    /// 多语言翻译部门名称
+    /// </summary>
+    public string DispName { get; set; }
+    /// <summary>
+    /// 部门树路径
+    /// </summary>
+    public string Path { get; set; }
+    /// <summary>
+    /// 所属上级Id
+    /// </summary>
+    public int SuperId { get; set; }
+    /// <summary>
+    /// 部门上级编号
+    /// </summary>
+    public string SuperNo { get; set; }
+    /// <summary>
+    /// 上级部门全称
+    /// </summary>
+    public string SuperFullName { get; set; }
+    /// <summary>
+    /// 是否机构
+    /// </summary>
+    public bool IsOrg { get; set; }
+    /// <summary>
+    /// 是否外部机构
+    /// </summary>
+    public bool IsOuter { get; set; }
+    /// <summary>
+    /// 排序编号
+    /// </summary>
+    public int OrdNum { get; set; }
+    /// <summary>
+    /// 关联部门编号
+    /// </summary>
+    public int LinkId { get; set; }
+    /// <summary>
+    /// 层级
+    /// </summary>
+    public int Level { get; set; }
+    //loadFromDB时保存的信息，作为新增或修改后的旧对象
+    internal int DeptId_0 { get; set; }
+    /// <summary>
+    /// These _0 fields keep the values last loaded or saved.
+    /// </summary>
+    internal string No_0 { get; set; }
+    internal string Name_0 { get; set; }
+    internal int SuperId_0 { get; set; }
+    /// <summary>
+    /// Copies only No, Name and SuperId into their _0 fields and sets ExistsInDB to true.
+    /// </summary>
+    internal override void __n280381b4c8703632d91e387f()
+    {
+        No_0 = No;
+        Name_0 = Name;
+        SuperId_0 = SuperId;
+        ExistsInDB = true;
+    }
+    /// <summary>
+    /// 部门附加属性
+    /// </summary>
+    public CESType_DeptAddProp AddProp = new CESType_DeptAddProp();
+}
+
+/// <summary>
+/// 部门ESDepartMent对象列表容器
+/// </summary>
+public class ESDepts : BOList<ESDept>
+{
+
+}

@@ -1,0 +1,47 @@
+using System.Collections.Generic;
+using CLDBCommon;
+using System.Net.Sockets;
+using Pub_Server;
+
+public class ESSmCmd_Fill : BOItem
+{
+    internal int iCmdId;
+    private int cmdId;
+    /// <summary>
+    /// The setter is internal, so code outside this assembly can read CmdId but not assign it.
+    /// </summary>
+    public int CmdId
+    {
+        get { return cmdId; }
+        internal set { cmdId = value; }
+    }
+    public int AppId;
+    public int CmdType;
+
+    /// <summary>
+    /// On load, copies CmdId and CmdName into iCmdId and CmdName_0, so those keep the stored values
+    /// after the public fields are edited.
+    /// </summary>
+    internal override void __n280381b4c8703632d91e387f()
+    {
+        ExistsInDB = true;
+        iCmdId = CmdId;
+        CmdName_0 = CmdName;
+    }
+
+    public string CmdName = "";
+    public string CmdName_0 = "";
+    internal string sCmdId = "";
+    public string CmdDesc = "";
+    public string RtId = "";
+    public string Spec = "";
+    public string SepaSigT = "";
+    public string SepaSigR = "";
+    public string SepaSigF = "";
+    internal string SepaMacro = "";
+
+    internal Dictionary<string, string> dicSepaSigT = new Dictionary<string, string>();
+    internal Dictionary<string, string> dicSepaSigR = new Dictionary<string, string>();
+    internal Dictionary<string, string> dicSepaSigF = new Dictionary<string, string>();
+
+}

@@ -1,0 +1,9 @@
+using ESBase;
+using System.Web;
+
+/// <summary>
+/// Typed list of tree definitions that adds no members of its own.
+/// </summary>
+public class ESStdTrees : BOList<ESStdTree>
+{
+}

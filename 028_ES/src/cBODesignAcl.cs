@@ -1,0 +1,24 @@
+using System;
+using System.Xml.Serialization;
+
+[Serializable]
+public class cBODesignAci
+{
+    public int DesignerId;
+    public string DesignerName = "";
+    public bool Dgn = true;
+
+    public bool Qry = false;
+    public bool Rewrite = false;
+    public bool Map = false;
+}
+
+[Serializable]
+public class cBODesignAcl: BOList<cBODesignAci>
+{
+    public new void Add(cBODesignAci itm)
+    {
+        // Keyed by DesignerName, so two designers with the same name collide.
+        Add(itm.DesignerName, itm, itm.DesignerId);
+    }
+}

@@ -1,0 +1,586 @@
+using System;
+using System.Collections.Generic;
+using System.Xml;
+using ESCore3.Public;
+
+public partial class cESM : BaseDBOperator
+{
+	public bool DealWis(string rtId, string wiIds, string datas, string rcIds)
+	{
+		ClearErr();
+		GetDPs();
+		CheckAd();
+		CheckAutonumBindSave();
+		cTmpRepo tmpRepo = new cTmpRepo();
+		tmpRepo.Connect(m_oConnState, "");
+		tmpRepo.DelTmpAndCheckAutonumRunningWithBaseId(yn, rtId);
+		string text = wiIds;
+		char[] separator = new char[1] { ',' };
+		string[] array = text.Split(separator);
+		string text2 = rcIds;
+		char[] separator2 = new char[1] { ',' };
+		// rcIds is read at the same index as wiIds, so it must have at least as many entries.
+		string[] array2 = text2.Split(separator2);
+		cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
+		cWorkItemRepo.Connect(m_oDba);
+		// The template id and name of the first work item are used for every item in the batch.
+		cWorkItem cWorkItem = cWorkItemRepo.GetById(array[0]);
+		if (cWorkItem == null)
+		{
+			ThrowError(cWorkItemRepo.ErrInfo);
+		}
+		int tId = cWorkItem.TId;
+		string text3 = cWorkItem.TName;
+		CheckWfTemplateActionPerm(rtId, yj.UserId, tId);
+		// Required fields are checked only for items in the saved state or marked as first.
+		bool toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
+		yn.dgs();
+		yq = GetRtTablesAndRtfs(rtId);
+		List<cy> querySets = GetQuerySetForSearch(rtId, ym.QuerySetSearch, true);
+		Dictionary<int, string> dictionary = new Dictionary<int, string>();
+		if (!string.IsNullOrEmpty(datas))
+		{
+			XmlDocument xmlDocument = new XmlDocument();
+			xmlDocument.LoadXml(datas);
+			XmlElement documentElement = xmlDocument.DocumentElement;
+			int num = 0;
+			string value = "";
+			foreach (XmlElement childNode in documentElement.ChildNodes)
+			{
+				num = Pubfunc.getNodeAttr(childNode, "Id", 0);
+				// When an Id is repeated in the XML, the first value is kept and the later ones
+				// are skipped.
+				if (dictionary.ContainsKey(num))
+				{
+					continue;
+				}
+				value = Pubfunc.getNodeAttr(childNode, "v", "");
+				dictionary.Add(num, value);
+				// A field the client already supplied is taken out of the search set, so searching
+				// does not overwrite it. Only one matching entry is removed.
+				for (int num2 = querySets.Count - 1; num2 >= 0; num2--)
+				{
+					if (querySets[num2].cls == num)
+					{
+						querySets.RemoveAt(num2);
+						break;
+					}
+				}
+			}
+		}
+		// Auto IDs are marked used only when a search field that is still left is an auto-ID type.
+		bool toBindAutonum = false;
+		for (int i = 0; i < querySets.Count; i++)
+		{
+			if (querySets[i].clt == CESEnum_StdType.stdAutoId)
+			{
+				toBindAutonum = true;
+				break;
+			}
+		}
+		cRuleQrys rules = GetRuleQuerys(rtId, tId);
+		string passing_stdIds = "";
+		string name = "";
+		string passing_stdName = "";
+		CLDBCommon.cESParams cESParams = new CLDBCommon.cESParams();
+		string newIdText = "";
+		// Submitted values are written and committed here in their own transaction on zl. They
+		// stay written even if a later item fails and the per-item work rolls back.
+		SaveTableDatas(array2, array, rtId, yj.UserId, dictionary, querySets, toCheckRequired);
+		// IDs are generated and query rules run for every item before any per-item transaction is
+		// opened.
+		for (int i = 0; i < array.Length; i++)
+		{
+			passing_stdName = array[i];
+			passing_stdIds = passing_stdName;
+			name = array2[i];
+			foreach (cy cs in querySets)
+			{
+				ESRtTable rtTable = yq.ItemById(cs.clr);
+				ESRtField rtField = rtTable.Fields.ItemById(cs.cls);
+				if (NewIdNeedsToAdd(passing_stdIds, name, passing_stdName, cs))
+				{
+					GenerateNewId(passing_stdIds, rtId, name, passing_stdName, rtTable, rtField, yq, ref newIdText, false, 0, null);
+				}
+			}
+			RunQryRule(rules, rtId, name, cWorkItem.TName, yj.UserId, passing_stdIds, yo);
+		}
+		bool flag = false;
+		bool flag2 = true;
+		string text4 = "";
+		try
+		{
+			cSaveResult result = new cSaveResult();
+			string text5;
+			for (int i = 0; i < array.Length; i++)
+			{
+				text5 = array[i];
+				passing_stdIds = text5;
+				name = array2[i];
+				// Each item commits on its own. If a later item fails, the items before it stay
+				// committed. The finally block still ends the transaction and drops the temp
+				// tables.
+				BeginTrans(ref flag);
+				if (!DealWItem(passing_stdIds, rtId, name, ref result, false, text5, tId, text3, false, yj.UserId))
+				{
+					return false;
+				}
+				Pubfunc.f_appItemToList(text5, ref text4, ",", false);
+				Pubfunc.f_appItemToList(result.newNormalWiIds, ref text4);
+				if (toBindAutonum)
+				{
+					// MarkUsed joins the item's transaction, so the auto ID is marked used only
+					// when that item commits.
+					ESStdAutoIdRepo eSStdAutoIdRepo = new ESStdAutoIdRepo();
+					eSStdAutoIdRepo.JoinTrans(this);
+					if (!eSStdAutoIdRepo.MarkUsed(name, text5))
+					{
+						ThrowError(eSStdAutoIdRepo.ErrInfo);
+					}
+				}
+				flag2 = CommitTrans(ref flag);
+			}
+			BeginTrans(ref flag);
+			SaveDict2Att(yr);
+			CommitTrans(ref flag);
+			// wiIds is passed by ref. The list this call leaves behind is the one used for the
+			// attachment save below.
+			flag2 = CommitDataWriterWorkItems(ref wiIds, false);
+			if (yv != 0)
+			{
+				cIMA.SendMsgNotify(st, yv);
+			}
+			if (NeedSaveAttDictFiles2Att())
+			{
+				SaveAttDictFiles2Att(text4, wiIds);
+			}
+			return flag2;
+		}
+		catch (Exception ex)
+		{
+			SetErr("Error in cESM.DealWis: " + ex.Message, CESEnum_ErrType.Customed, "");
+			CesDebug.UnitTest_DEBUG("Error in cESM.DealWis: " + ex.ToString() + "\r\n" + ex.StackTrace, "ces_cax_log.txt", true, "");
+			RollbackTrans(ref flag);
+			return false;
+		}
+		finally
+		{
+			EndTrans(flag);
+			try
+			{
+				cESParams.Clear();
+				// Temp tables are named "T" plus the table id. Errors while dropping them are
+				// swallowed, so they cannot replace the result already returned.
+				foreach (ESRtTable rt in yq)
+				{
+					zl.DeleteTable("T" + rt.Id, cESParams);
+				}
+			}
+			catch
+			{
+			}
+		}
+	}
+
+	private cRuleQrys GetRuleQuerys(string rtId, int wftId)
+	{
+		cRuleQryRepo cRuleQryRepo = new cRuleQryRepo();
+		cRuleQryRepo.Connect(m_oConnState, "");
+		CESType_FilterRule cESType_FilterRule = new CESType_FilterRule();
+		cESType_FilterRule.rtIds = rtId;
+		cESType_FilterRule.wftId = wftId;
+		cESType_FilterRule.Op = 7.ToString();
+		cESType_FilterRule.RuleType = 0.ToString();
+		cRuleQrys cRuleQrys = cRuleQryRepo.GetAll(cESType_FilterRule);
+		if (cRuleQrys == null)
+		{
+			// A null result means the query failed. An empty set is valid and is returned as is.
+			ThrowError(cRuleQryRepo.ErrInfo);
+		}
+		return cRuleQrys;
+	}
+
+	private void RunQryRule(cRuleQrys rules, string rtIds, string passing_wiId, string saveFromName, int saveUserId, string passing_stdIds, cRuleAgent ruleAgent)
+	{
+		// A null or empty rule set leaves the agent untouched.
+		if (rules == null || rules.Count == 0)
+		{
+			return;
+		}
+		// The agent is shared across items. Resetting it before and after keeps rules and state
+		// from one item out of the next.
+		ruleAgent.Reset();
+		ruleAgent.InitForApp(rtIds, saveUserId, passing_wiId, passing_stdIds, saveFromName, null, null, true);
+		for (int i = 0; i < rules.Count; i++)
+		{
+			ruleAgent.AppendRuleObj(rules.Item(i), true);
+		}
+		cRuleQry cRuleQry = null;
+		bool stopMe = false;
+		string passingString = "";
+		int itemId = 0;
+		while (!ruleAgent.IsEmpty)
+		{
+			cRuleBase aRule = null;
+			ruleAgent.Pop(ref aRule);
+			cRuleQry = (cRuleQry)aRule;
+			// A rule with an empty condition always runs. Otherwise it runs only when its
+			// condition is true for this item.
+			if (cRuleQry.ExecConSpec.Length <= 0 || ruleAgent.AnswerIsTrue(cRuleQry.ExecConSpec, rtIds, passing_wiId, passing_stdIds, saveFromName))
+			{
+				// The same variable is passed to three ref outputs, so none of them is read
+				// afterwards.
+				ruleAgent.ApplyQry(false, ref stopMe, ref stopMe, ref passingString, ref stopMe, ref itemId, false);
+			}
+		}
+		ruleAgent.Reset();
+	}
+
+	/// <summary>
+	/// Returns true only when this field's auto ID is set to regenerate on field change, it has
+	/// bound fields, every bound field is filled (if NoBindNoId is set), the stored ID is still
+	/// empty (if NewIdBindChg is set), and at least one bound value in the temp row differs from
+	/// the stored data.
+	/// </summary>
+	private bool NewIdNeedsToAdd(string stdName, string val, string saveFromName, cy cs)
+	{
+		BOTable bOTable = new BOTable();
+		bOTable.Connect(m_oDba);
+		bOTable.SetTableName("ES_FillStd");
+		bOTable.AddField("StdName", CLDBCommon.ESDataTypes.ftText);
+		bOTable.AddField("StdType", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("StdId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.SetFilter("StdName", cs.clu);
+		bOTable.SetFilter("StdType", cs.clt);
+		if (!bOTable.GetOne("StdId", false))
+		{
+			ThrowError(bOTable.ErrInfo);
+		}
+		int num = bOTable.GetFldValue<int>("StdId", 0, false);
+		bOTable.Flds.Clear();
+		bOTable.ClearFilter();
+		bOTable.ClearValues();
+		bOTable.SetTableName("ES_RTF_STD");
+		bOTable.AddField("StdId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("RtfId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("AutoIdGen", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("NoBindNoId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("NewIdBindChg", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.SetFilter("StdId", num);
+		bOTable.SetFilter("RtfId", cs.cls);
+		if (!bOTable.GetOne(""))
+		{
+			ThrowError(bOTable.ErrInfo);
+		}
+		CesEnum_AutoIdGen cesEnum_AutoIdGen = (CesEnum_AutoIdGen)bOTable.GetFldValue<int>("AutoIdGen", 0, false);
+		bool noBindNoId = bOTable.GetFldValue<int>("NoBindNoId", 0, false) == 1;
+		bool newIdBindChg = bOTable.GetFldValue<int>("NewIdBindChg", 0, false) == 1;
+		if (cesEnum_AutoIdGen != CesEnum_AutoIdGen.FldChg)
+		{
+			return false;
+		}
+		bOTable.Flds.Clear();
+		bOTable.ClearValues();
+		bOTable.ClearFilter();
+		bOTable.SetTableName("ES_V_RTFIDBIND");
+		bOTable.AddField("RtfId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("StdId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("BindRtfId", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.AddField("PartType", CLDBCommon.ESDataTypes.ftLong);
+		bOTable.SetFilter("StdId", num);
+		bOTable.SetFilter("RtfId", cs.cls);
+		bOTable.SetFilter("PartType", 5);
+		if (!bOTable.GetList(false, ""))
+		{
+			ThrowError(bOTable.ErrInfo);
+		}
+		// A field that regenerates on change but has no PartType 5 bindings never gets a new ID.
+		if (bOTable.RecordNum == 0)
+		{
+			return false;
+		}
+		List<int> list = new List<int>();
+		for (int i = 0; i < bOTable.RecordNum; i++)
+		{
+			list.Add(bOTable.GetFldValue<int>("BindRtfId", i, false));
+		}
+		BOTable bOTable2 = new BOTable();
+		ESRtField fld;
+		ESRtField fld2;
+		ESRtTable rtById = yq.ItemById(cs.clr);
+		bOTable2.Connect(zl);
+		string text = "T" + cs.clr;
+		// When cly is 4 the temp table carries a suffix, e.g. clr 3 and clx 7 give "T3_7" instead
+		// of "T3".
+		if (cs.cly == 4)
+		{
+			text = text + "_" + cs.clx;
+		}
+		bOTable2.SetTableName(text);
+		bOTable2.AddField("kk", CLDBCommon.ESDataTypes.ftText);
+		bOTable2.AddField("F" + cs.cls, DBHelper.BaseType2DataType(cs.clz, cs.cma, cs.cmb));
+		for (int j = 0; j < list.Count; j++)
+		{
+			fld2 = rtById.Fields.ItemById(list[j]);
+			bOTable2.AddField("F" + fld2.Id, DBHelper.BaseType2DataType(fld2.BaseType, 0, 0));
+		}
+		// The temp row is keyed by kk, which is the first argument here, not the value passed as
+		// val.
+		bOTable2.SetFilter("kk", stdName);
+		if (!bOTable2.GetOne(""))
+		{
+			ThrowError(bOTable2.ErrInfo);
+		}
+		// With NoBindNoId set, a single empty bound field means no ID is made.
+		if (noBindNoId)
+		{
+			for (int k = 0; k < list.Count; k++)
+			{
+				fld2 = rtById.Fields.ItemById(list[k]);
+				if (string.IsNullOrEmpty(bOTable2.GetFldValue<string>("F" + fld2.Id, 0, false)))
+				{
+					return false;
+				}
+			}
+		}
+		int pageNum = 0;
+		string stateDateOption = "";
+		fld = rtById.Fields.ItemById(cs.cls);
+		cGetData cGetData = new cGetData();
+		cGetData.Connect(m_oDba);
+		CLDBCommon.IESRecordset iESRecordset = cGetData.GetData(rtById, ref pageNum, ref stateDateOption, val, saveFromName, 0, 0, "");
+		// With NewIdBindChg set, a stored ID that already has a value is never replaced.
+		if (newIdBindChg && !string.IsNullOrEmpty(iESRecordset.get_fieldsText(fld.Name)))
+		{
+			return false;
+		}
+		bool result = false;
+		for (int l = 0; l < list.Count; l++)
+		{
+			fld2 = rtById.Fields.ItemById(list[l]);
+			string text2 = bOTable2.GetFldValue<string>("F" + fld2.Id, 0, false);
+			string text3 = iESRecordset.get_fieldsText(fld2.Name);
+			// Values are compared as text. The first bound field that differs is enough.
+			result = text2 != text3;
+			if (result)
+			{
+				break;
+			}
+		}
+		return result;
+	}
+
+	private void CheckDbOps(string rtId, string wiIds, string deliverToRtfIds, ref bool toCheckSql, ref bool toRuleSql, ref bool toForm)
+	{
+		string text = "";
+		CLDBCommon.IESRecordset iESRecordset = null;
+		string text2 = "";
+		CLDBCommon.cESParams cESParams = new CLDBCommon.cESParams();
+		DBHelper.SetCol(ref cESParams, "rtId", rtId, CLDBCommon.ESDataTypes.ftText);
+		text2 = "select rtfs from ES_v_WftRtfId where rtId=?";
+		iESRecordset = m_oDba.ExecQuery(text2, cESParams);
+		if (iESRecordset == null)
+		{
+			ThrowError(m_oDba.errDescription);
+		}
+		for (; !iESRecordset.eof; iESRecordset.MoveNext())
+		{
+			// Field ids from the workflow view and from the rules are merged into one set, so a
+			// field listed by both appears once.
+			Pubfunc.f_mergeSet(iESRecordset.get_fieldsText("rtfs"), ref text);
+		}
+		text2 = "select a.rtfId from ES_RuleRel_Rtfs a,ES_Rules b where b.rtId= ? and a.ruleId = b.ruleId";
+		iESRecordset = m_oDba.ExecQuery(text2, cESParams);
+		if (iESRecordset == null)
+		{
+			ThrowError(m_oDba.errDescription);
+		}
+		for (; !iESRecordset.eof; iESRecordset.MoveNext())
+		{
+			Pubfunc.f_mergeSet(iESRecordset.get_fieldsInt("rtfId").ToString(), ref text);
+		}
+		ESRtTables oTbls = GetRtTablesAndRtfs(rtId);
+		CheckFormData(oTbls, text, wiIds, deliverToRtfIds, ref toRuleSql, ref toCheckSql, toForm);
+	}
+
+	private void CheckFormData(ESRtTables oTbls, string rtfIds, string wiIds, string passingXml, ref bool toCheckSql, ref bool toRuleSql, bool toChkReq = true)
+	{
+		string text = "b.wiId in ('{0}')";
+		text = string.Format(text, wiIds.Replace(",", "','"));
+		XmlDocument xmlDocument = new XmlDocument();
+		xmlDocument.LoadXml(passingXml);
+		XmlElement documentElement = xmlDocument.DocumentElement;
+		foreach (ESRtTable oTbl in oTbls)
+		{
+			foreach (ESRtField field in oTbl.Fields)
+			{
+				_ = (XmlElement)documentElement.SelectSingleNode($"Data[@Id={field.Id}]");
+			}
+		}
+	}
+
+	private void SaveTableDatas(string[] passing_wiIds, string[] passing_stdIds, string rtIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<cy> toSearchClsLn = null, bool toCheckRequired = false)
+	{
+		zl.BeginTrans();
+		for (int i = 0; i < passing_stdIds.Length; i++)
+		{
+			string iD = passing_wiIds[i];
+			string stdId = passing_stdIds[i];
+			string text = stdId;
+			// The entry itself is passed as the last argument only when required fields are being
+			// checked; otherwise it is an empty string.
+			ClearPic(text, rtIds, iD, (toCheckRequired ? passing_stdIds[i] : ""));
+			zj.Db2Local_(CESEnum_PicOrLink.ePic, text, iD);
+			zj.Db2Local_(CESEnum_PicOrLink.eLink, text, iD);
+			if (passingDictEsence == null || passingDictEsence.Count == 0)
+			{
+				continue;
+			}
+			ESRtField eSRtField = null;
+			string sink_SqlStr = "";
+			CLDBCommon.cESParams cESParams = new CLDBCommon.cESParams();
+			string value = "";
+			foreach (int key in passingDictEsence.Keys)
+			{
+				value = passingDictEsence[key];
+				eSRtField = yq.FindFld(key);
+				if (eSRtField == null)
+				{
+					// An Id in the XML that is not a field of the loaded tables aborts the save.
+					ThrowError($"There is no field with rtfId of {key} on template {rtIds}");
+				}
+				// For example, field 12 on table 3 gives "update T3 set F12=? where kk=?", keyed
+				// by the entry from passing_stdIds.
+				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				cESParams.Clear();
+				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
+				DBHelper.SetCol(ref cESParams, "kk", text);
+				zl.ExecSql(ref sink_SqlStr, cESParams);
+			}
+		}
+		zl.CommitTrans();
+		if (toSearchClsLn == null)
+		{
+			toSearchClsLn = GetQuerySetForSearch(rtIds, ym.QuerySetSearch, false);
+		}
+		if (passingDictEsence != null)
+		{
+			foreach (int key2 in passingDictEsence.Keys)
+			{
+				for (int j = 0; j < toSearchClsLn.Count; j++)
+				{
+					if (toSearchClsLn[j].cls == key2)
+					{
+						toSearchClsLn.RemoveAt(j);
+						break;
+					}
+				}
+			}
+		}
+		string text2 = "";
+		// The search settings are built in a second transaction, and only when a search query set
+		// is configured.
+		if (!string.IsNullOrEmpty(ym.QuerySetSearch))
+		{
+			zl.BeginTrans();
+			for (int i = 0; i < passing_stdIds.Length; i++)
+			{
+				string text3 = passing_wiIds[i];
+				string text4 = passing_stdIds[i];
+				string stdId = text4;
+				GenerateDataSearchSetting(rtIds, stdId, saveUserId, ym.QuerySetSearch, m_oConnState.loginInfo.sesId, text3, ref text2, text4, toSearchClsLn);
+			}
+			zl.CommitTrans();
+		}
+	}
+
+	private void GenerateNewItem(string stdId, string rtId, string wiId, string wiIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<cy> toSearchClsLn = null, bool toCheckRequired = false)
+	{
+		if (toSearchClsLn == null)
+		{
+			toSearchClsLn = GetQuerySetForSearch(rtId, ym.QuerySetSearch, false);
+		}
+		ClearPic(stdId, rtId, wiId, (toCheckRequired ? wiIds : ""));
+		if (passingDictEsence != null && passingDictEsence.Count > 0)
+		{
+			ESRtField eSRtField = null;
+			string sink_SqlStr = "";
+			CLDBCommon.cESParams cESParams = new CLDBCommon.cESParams();
+			string value = "";
+			foreach (int key in passingDictEsence.Keys)
+			{
+				value = passingDictEsence[key];
+				eSRtField = yq.FindFld(key);
+				if (eSRtField == null)
+				{
+					ThrowError($"There is no field with rtfId of {key} on template {rtId}");
+				}
+				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				cESParams.Clear();
+				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
+				DBHelper.SetCol(ref cESParams, "kk", stdId);
+				zl.ExecSql(ref sink_SqlStr, cESParams);
+				// Each written field is taken out of the search list, so the search settings do
+				// not overwrite it.
+				for (int i = 0; i < toSearchClsLn.Count; i++)
+				{
+					if (toSearchClsLn[i].cls == key)
+					{
+						toSearchClsLn.RemoveAt(i);
+						break;
+					}
+				}
+			}
+		}
+		string text = "";
+		if (!string.IsNullOrEmpty(ym.QuerySetSearch))
+		{
+			GenerateDataSearchSetting(rtId, stdId, saveUserId, ym.QuerySetSearch, m_oConnState.loginInfo.sesId, wiId, ref text, wiIds, toSearchClsLn);
+		}
+		// Picture and link copies are skipped for ids that start with "rc".
+		if (!stdId.StartsWith("rc"))
+		{
+			zj.Db2Local_(CESEnum_PicOrLink.ePic, stdId, wiId);
+			zj.Db2Local_(CESEnum_PicOrLink.eLink, stdId, wiId);
+		}
+	}
+
+	private void GenerateTemplate(string stdId, string rtId, string wiId, string wiIds, int saveUserId, string passingXml = "", List<cy> toSearchClsLn = null)
+	{
+		Dictionary<int, string> dictionary = new Dictionary<int, string>();
+		if (!string.IsNullOrEmpty(passingXml))
+		{
+			XmlDocument xmlDocument = new XmlDocument();
+			xmlDocument.LoadXml(passingXml);
+			XmlElement documentElement = xmlDocument.DocumentElement;
+			int num = 0;
+			string value = "";
+			foreach (XmlElement childNode in documentElement.ChildNodes)
+			{
+				num = Pubfunc.getNodeAttr(childNode, "Id", 0);
+				// The first value is kept for a repeated Id, the same rule DealWis uses.
+				if (!dictionary.ContainsKey(num))
+				{
+					value = Pubfunc.getNodeAttr(childNode, "v", "");
+					dictionary.Add(num, value);
+				}
+			}
+		}
+		bool toCheckRequired = false;
+		if (!string.IsNullOrEmpty(wiIds))
+		{
+			cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
+			cWorkItemRepo.Connect(m_oDba);
+			cWorkItem cWorkItem = cWorkItemRepo.GetById(wiIds);
+			// wiIds is looked up as a single work item id here.
+			toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
+		}
+		GenerateNewItem(stdId, rtId, wiId, wiIds, saveUserId, dictionary, toSearchClsLn, toCheckRequired);
+	}
+
+	private void JoinWorkItemRepo(ref string wiIds, int wfId, bool toCommit, bool option1 = false, bool option2 = false, bool option3 = false, string extra = "")
+	{
+		cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
+		cWorkItemRepo.JoinTrans(this);
+	}
+}

@@ -1,0 +1,24 @@
+using System.Xml.Serialization;
+
+namespace MiviBex.Model
+{
+    /// <summary>
+    /// 表关联节点对象类
+    /// </summary>
+    public class ES_BITableReNodeModel
+    {
+        /// <summary>
+        /// Node of a relation group. NodeTableId names the table placed in the node, and NodeTable
+        /// holds its loaded model when present.
+        /// </summary>
+        public int NodeId { get; set; }
+        public int GroupId { get; set; }
+        public int TableId { get; set; }
+        public int NodeTableId { get; set; }
+        public string Margin { get; set; }
+        /// <summary>
+        /// 报表内字段
+        /// </summary>
+        public ES_BITableModel NodeTable { get; set; }
+    }
+}

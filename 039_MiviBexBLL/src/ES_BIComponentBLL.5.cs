@@ -1,0 +1,207 @@
+using MiviBex.Common;
+using MiviBex.DAL;
+using MiviBex.Model;
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Linq;
+using System.Runtime.CompilerServices;
+using System.Text;
+
+namespace MiviBex.BLL
+{
+	public partial class ES_BIComponentBLL
+	{
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		public static List<ES_BIAnalyseUserLinkageDataModel> GetCacheLinkageData(int userId, int cId)
+		{
+			return PelleLio.Get("BIAnalyseLinkage.Data." + userId + "." + cId) as List<ES_BIAnalyseUserLinkageDataModel>;
+		}
+
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		public static void SetCacheLinkageData(int userId, int cId, List<ES_BIAnalyseUserLinkageDataModel> data)
+		{
+			PelleLio.Set("BIAnalyseLinkage.Data." + userId + "." + cId, data);
+		}
+
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		public static void RemoveCacheLinkageData(int userId, int cId, int srcCId)
+		{
+			List<ES_BIAnalyseUserLinkageDataModel> cacheLinkageData = GetCacheLinkageData(userId, cId);
+			if (cacheLinkageData != null)
+			{
+				ES_BIAnalyseUserLinkageDataModel eS_BIAnalyseUserLinkageDataModel = cacheLinkageData.FirstOrDefault((ES_BIAnalyseUserLinkageDataModel d) => d.SrcCId == srcCId);
+				if (eS_BIAnalyseUserLinkageDataModel != null)
+				{
+					cacheLinkageData.Remove(eS_BIAnalyseUserLinkageDataModel);
+				}
+				SetCacheLinkageData(userId, cId, cacheLinkageData);
+			}
+		}
+
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		public static void RemoveCacheLinkageData(int userId, int cId)
+		{
+			PelleLio.Remove("BIAnalyseLinkage.Data." + userId + "." + cId);
+		}
+
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		public static void GetLinkageFilter(ES_BIComponentModel component, string linkageWhere = "")
+		{
+			ES_SesLogModel bySesId = ES_SesLogBLL.GetBySesId();
+			List<ES_BIAnalyseUserLinkageDataModel> cacheLinkageData = GetCacheLinkageData(bySesId.UserId, component.CId);
+			ES_BIAnalyseUserLinkageDataModel lkWhere = ConvertHelper.ToJsonObj<ES_BIAnalyseUserLinkageDataModel>(linkageWhere ?? "");
+			if (cacheLinkageData == null)
+			{
+				cacheLinkageData = new List<ES_BIAnalyseUserLinkageDataModel>();
+			}
+			if (lkWhere != null)
+			{
+				ES_BIAnalyseUserLinkageDataModel eS_BIAnalyseUserLinkageDataModel = cacheLinkageData.FirstOrDefault((ES_BIAnalyseUserLinkageDataModel d) => d.SrcCId == lkWhere.SrcCId);
+				if (eS_BIAnalyseUserLinkageDataModel != null)
+				{
+					cacheLinkageData.Remove(eS_BIAnalyseUserLinkageDataModel);
+				}
+				cacheLinkageData.Add(lkWhere);
+			}
+			SetCacheLinkageData(bySesId.UserId, component.CId, cacheLinkageData);
+			if (cacheLinkageData != null && cacheLinkageData.Count > 0)
+			{
+				component.LinkageFilter = new List<ES_BIAnalyseFilterModel>();
+				List<LinkageFilterModel> list = new List<LinkageFilterModel>();
+				foreach (ES_BIAnalyseUserLinkageDataModel item in cacheLinkageData)
+				{
+					List<string> list2 = new List<string>();
+					List<string> list3 = new List<string>();
+					ES_BILinkageModel linkeageR = ES_BILinkageBLL.Get(new ES_BILinkageModel
+					{
+						CId = item.SrcCId,
+						DesCId = component.CId
+					}, true);
+					ES_BIComponentModel srcComponent = Get(new ES_BIComponentModel
+					{
+						CId = item.SrcCId
+					});
+					foreach (ES_BIAnalyseUserLinkageValueModel linkageParam in item.LinkageParams)
+					{
+						ES_BITableFieldModel fld = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == linkageParam.TFid);
+						if (linkeageR != null && !linkeageR.Auto && linkeageR.ManualList.Count > 0)
+						{
+							fld = null;
+							foreach (ES_BILinkAgeManualModel manual in linkeageR.ManualList)
+							{
+								foreach (ES_BILinkAgeManualFldModel tfld in manual.FldList)
+								{
+									ES_BITableFieldModel eS_BITableFieldModel = srcComponent.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.SrcTableFldId);
+									ES_BITableFieldModel eS_BITableFieldModel2 = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.DesTableFldId);
+									if (eS_BITableFieldModel != null && eS_BITableFieldModel2 != null && eS_BITableFieldModel.TableFldId == linkageParam.TFid)
+									{
+										fld = eS_BITableFieldModel2;
+										break;
+									}
+								}
+							}
+						}
+						if (fld == null)
+						{
+							continue;
+						}
+						string text = "";
+						ES_BITableFieldModel eS_BITableFieldModel3 = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel d) => d.TableFldId == fld.TableFldId);
+						if (eS_BITableFieldModel3 != null)
+						{
+							if (linkageParam.TFName.Contains("[" + LangHelper.GetString("年") + "]"))
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+							}
+							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("季度]")))
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+							}
+							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("年月") + "]"))
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '" + eS_BITableFieldModel3.DataField.FldName + "01" + "'";
+							}
+							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("年月日") + "]"))
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+							}
+							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("时间[分:秒]") + "]"))
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+							}
+							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("分:秒]") + "]"))
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+							}
+							else
+							{
+								text = "(" + eS_BITableFieldModel3.DataField.FldName + " = '";
+							}
+						}
+						else if (!linkageParam.TFName.Contains("[" + LangHelper.GetString("年") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("季度]")) && !linkageParam.TFName.Contains("[" + LangHelper.GetString("年月") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("年月日") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("时间[分:秒]") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("分:秒]") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("时间") + "]") && string.IsNullOrWhiteSpace(text) && fld.DataField != null)
+						{
+							text = fld.DataField.FldName;
+						}
+						if (string.IsNullOrWhiteSpace(text) || srcComponent == null)
+						{
+							continue;
+						}
+						if (srcComponent.ChartType == 8)
+						{
+							string text2 = "";
+							foreach (string item2 in from v in linkageParam.TFValue.Split(',')
+								where !string.IsNullOrWhiteSpace(v)
+								select v)
+							{
+								string sqlItem = item2.Replace("'", "''");
+								text2 = ((!string.IsNullOrWhiteSpace(text2)) ? (text2 + " or " + text + " = '" + sqlItem + "'") : ("(" + text + " = '" + sqlItem + "'"));
+							}
+							if (!list2.Contains("(" + text2 + ")"))
+							{
+								list2.Add("(" + text2 + ")");
+							}
+							if (!list3.Contains(linkageParam.TFName + ":" + LangHelper.GetString("指定筛选为") + ":" + linkageParam.TFValue + "[" + LangHelper.GetString("多选") + "]"))
+							{
+								list3.Add(linkageParam.TFName + ":" + LangHelper.GetString("指定筛选为") + ":" + linkageParam.TFValue + "[" + LangHelper.GetString("多选") + "]");
+							}
+							continue;
+						}
+						string sqlValue = (linkageParam.TFValue ?? "").Replace("'", "''");
+						if (!list2.Contains(text + " = '" + sqlValue + "'"))
+						{
+							list2.Add(text + " = '" + sqlValue + "'");
+						}
+						if (!list3.Contains(linkageParam.TFName + ":" + linkageParam.TFValue))
+						{
+							list3.Add(linkageParam.TFName + ":" + linkageParam.TFValue);
+						}
+					}
+					list.Add(new LinkageFilterModel
+					{
+						SrcCId = srcComponent.CId,
+						SrcCTitle = srcComponent.Title,
+						SpecWhere = list2,
+						CondWhere = list3
+					});
+				}
+				foreach (LinkageFilterModel item3 in list.Where((LinkageFilterModel d) => d.CondWhere.Count > 0))
+				{
+					string ruleSpec = ((item3.SpecWhere.Count <= 0) ? "" : item3.SpecWhere.Aggregate((string w, string nxt) => w + " and " + nxt));
+					string filterCond = item3.CondWhere.Aggregate((string d, string nxt) => d + "; " + nxt);
+					component.LinkageFilter.Add(new ES_BIAnalyseFilterModel
+					{
+						CId = item3.SrcCId,
+						Title = item3.SrcCTitle,
+						FilterCond = filterCond,
+						RuleSpec = ruleSpec
+					});
+				}
+				if (component.LinkageFilter.Count > 0)
+				{
+					component.SQLTxt = GenSQLTxt(component);
+				}
+			}
+		}
+	}
+}

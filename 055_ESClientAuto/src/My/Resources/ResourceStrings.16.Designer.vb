@@ -1,0 +1,1736 @@
+Namespace My.Resources
+
+    '''<summary>
+    '''  一个强类型的资源类，用于查找本地化的字符串等。
+    '''</summary>
+    Partial Friend Class ResourceStrings
+
+        Friend Shared ReadOnly Property LocalizedString59008() As String
+            Get
+                Return ResourceManager.GetString("R59008", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59009() As String
+            Get
+                Return ResourceManager.GetString("R59009", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59100() As String
+            Get
+                Return ResourceManager.GetString("R59100", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59101() As String
+            Get
+                Return ResourceManager.GetString("R59101", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59102() As String
+            Get
+                Return ResourceManager.GetString("R59102", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59103() As String
+            Get
+                Return ResourceManager.GetString("R59103", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59200() As String
+            Get
+                Return ResourceManager.GetString("R59200", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59201() As String
+            Get
+                Return ResourceManager.GetString("R59201", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59202() As String
+            Get
+                Return ResourceManager.GetString("R59202", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59203() As String
+            Get
+                Return ResourceManager.GetString("R59203", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59204() As String
+            Get
+                Return ResourceManager.GetString("R59204", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59205() As String
+            Get
+                Return ResourceManager.GetString("R59205", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59206() As String
+            Get
+                Return ResourceManager.GetString("R59206", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59207() As String
+            Get
+                Return ResourceManager.GetString("R59207", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59208() As String
+            Get
+                Return ResourceManager.GetString("R59208", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59209() As String
+            Get
+                Return ResourceManager.GetString("R59209", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59210() As String
+            Get
+                Return ResourceManager.GetString("R59210", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59211() As String
+            Get
+                Return ResourceManager.GetString("R59211", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59214() As String
+            Get
+                Return ResourceManager.GetString("R59214", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59215() As String
+            Get
+                Return ResourceManager.GetString("R59215", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59216() As String
+            Get
+                Return ResourceManager.GetString("R59216", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59217() As String
+            Get
+                Return ResourceManager.GetString("R59217", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59218() As String
+            Get
+                Return ResourceManager.GetString("R59218", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59219() As String
+            Get
+                Return ResourceManager.GetString("R59219", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59220() As String
+            Get
+                Return ResourceManager.GetString("R59220", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59221() As String
+            Get
+                Return ResourceManager.GetString("R59221", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59222() As String
+            Get
+                Return ResourceManager.GetString("R59222", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59223() As String
+            Get
+                Return ResourceManager.GetString("R59223", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59300() As String
+            Get
+                Return ResourceManager.GetString("R59300", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59301() As String
+            Get
+                Return ResourceManager.GetString("R59301", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59302() As String
+            Get
+                Return ResourceManager.GetString("R59302", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59303() As String
+            Get
+                Return ResourceManager.GetString("R59303", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59400() As String
+            Get
+                Return ResourceManager.GetString("R59400", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59401() As String
+            Get
+                Return ResourceManager.GetString("R59401", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59402() As String
+            Get
+                Return ResourceManager.GetString("R59402", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59403() As String
+            Get
+                Return ResourceManager.GetString("R59403", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59404() As String
+            Get
+                Return ResourceManager.GetString("R59404", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59405() As String
+            Get
+                Return ResourceManager.GetString("R59405", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59406() As String
+            Get
+                Return ResourceManager.GetString("R59406", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59407() As String
+            Get
+                Return ResourceManager.GetString("R59407", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59408() As String
+            Get
+                Return ResourceManager.GetString("R59408", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59409() As String
+            Get
+                Return ResourceManager.GetString("R59409", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59410() As String
+            Get
+                Return ResourceManager.GetString("R59410", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59411() As String
+            Get
+                Return ResourceManager.GetString("R59411", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59412() As String
+            Get
+                Return ResourceManager.GetString("R59412", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59413() As String
+            Get
+                Return ResourceManager.GetString("R59413", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59500() As String
+            Get
+                Return ResourceManager.GetString("R59500", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59501() As String
+            Get
+                Return ResourceManager.GetString("R59501", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59502() As String
+            Get
+                Return ResourceManager.GetString("R59502", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59503() As String
+            Get
+                Return ResourceManager.GetString("R59503", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59504() As String
+            Get
+                Return ResourceManager.GetString("R59504", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59505() As String
+            Get
+                Return ResourceManager.GetString("R59505", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59506() As String
+            Get
+                Return ResourceManager.GetString("R59506", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59507() As String
+            Get
+                Return ResourceManager.GetString("R59507", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59508() As String
+            Get
+                Return ResourceManager.GetString("R59508", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59509() As String
+            Get
+                Return ResourceManager.GetString("R59509", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59510() As String
+            Get
+                Return ResourceManager.GetString("R59510", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59511() As String
+            Get
+                Return ResourceManager.GetString("R59511", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59512() As String
+            Get
+                Return ResourceManager.GetString("R59512", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59513() As String
+            Get
+                Return ResourceManager.GetString("R59513", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59514() As String
+            Get
+                Return ResourceManager.GetString("R59514", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59515() As String
+            Get
+                Return ResourceManager.GetString("R59515", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59516() As String
+            Get
+                Return ResourceManager.GetString("R59516", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59517() As String
+            Get
+                Return ResourceManager.GetString("R59517", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59518() As String
+            Get
+                Return ResourceManager.GetString("R59518", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59519() As String
+            Get
+                Return ResourceManager.GetString("R59519", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59520() As String
+            Get
+                Return ResourceManager.GetString("R59520", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59521() As String
+            Get
+                Return ResourceManager.GetString("R59521", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59522() As String
+            Get
+                Return ResourceManager.GetString("R59522", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59523() As String
+            Get
+                Return ResourceManager.GetString("R59523", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59524() As String
+            Get
+                Return ResourceManager.GetString("R59524", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59525() As String
+            Get
+                Return ResourceManager.GetString("R59525", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59526() As String
+            Get
+                Return ResourceManager.GetString("R59526", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59527() As String
+            Get
+                Return ResourceManager.GetString("R59527", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59528() As String
+            Get
+                Return ResourceManager.GetString("R59528", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59529() As String
+            Get
+                Return ResourceManager.GetString("R59529", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59530() As String
+            Get
+                Return ResourceManager.GetString("R59530", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59531() As String
+            Get
+                Return ResourceManager.GetString("R59531", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59532() As String
+            Get
+                Return ResourceManager.GetString("R59532", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59701() As String
+            Get
+                Return ResourceManager.GetString("R59701", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59702() As String
+            Get
+                Return ResourceManager.GetString("R59702", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59703() As String
+            Get
+                Return ResourceManager.GetString("R59703", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59704() As String
+            Get
+                Return ResourceManager.GetString("R59704", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59705() As String
+            Get
+                Return ResourceManager.GetString("R59705", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59706() As String
+            Get
+                Return ResourceManager.GetString("R59706", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59707() As String
+            Get
+                Return ResourceManager.GetString("R59707", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59708() As String
+            Get
+                Return ResourceManager.GetString("R59708", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59709() As String
+            Get
+                Return ResourceManager.GetString("R59709", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59710() As String
+            Get
+                Return ResourceManager.GetString("R59710", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59711() As String
+            Get
+                Return ResourceManager.GetString("R59711", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59712() As String
+            Get
+                Return ResourceManager.GetString("R59712", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59713() As String
+            Get
+                Return ResourceManager.GetString("R59713", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59714() As String
+            Get
+                Return ResourceManager.GetString("R59714", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59715() As String
+            Get
+                Return ResourceManager.GetString("R59715", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59716() As String
+            Get
+                Return ResourceManager.GetString("R59716", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59717() As String
+            Get
+                Return ResourceManager.GetString("R59717", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59718() As String
+            Get
+                Return ResourceManager.GetString("R59718", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59719() As String
+            Get
+                Return ResourceManager.GetString("R59719", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59720() As String
+            Get
+                Return ResourceManager.GetString("R59720", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59721() As String
+            Get
+                Return ResourceManager.GetString("R59721", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59722() As String
+            Get
+                Return ResourceManager.GetString("R59722", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59723() As String
+            Get
+                Return ResourceManager.GetString("R59723", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59724() As String
+            Get
+                Return ResourceManager.GetString("R59724", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59725() As String
+            Get
+                Return ResourceManager.GetString("R59725", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59726() As String
+            Get
+                Return ResourceManager.GetString("R59726", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59727() As String
+            Get
+                Return ResourceManager.GetString("R59727", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59900() As String
+            Get
+                Return ResourceManager.GetString("R59900", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59901() As String
+            Get
+                Return ResourceManager.GetString("R59901", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59902() As String
+            Get
+                Return ResourceManager.GetString("R59902", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59903() As String
+            Get
+                Return ResourceManager.GetString("R59903", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59904() As String
+            Get
+                Return ResourceManager.GetString("R59904", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59905() As String
+            Get
+                Return ResourceManager.GetString("R59905", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString59927() As String
+            Get
+                Return ResourceManager.GetString("R59927", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6() As String
+            Get
+                Return ResourceManager.GetString("R6", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60() As String
+            Get
+                Return ResourceManager.GetString("R60", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString600() As String
+            Get
+                Return ResourceManager.GetString("R600", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60000() As String
+            Get
+                Return ResourceManager.GetString("R60000", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60001() As String
+            Get
+                Return ResourceManager.GetString("R60001", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60002() As String
+            Get
+                Return ResourceManager.GetString("R60002", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60003() As String
+            Get
+                Return ResourceManager.GetString("R60003", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60004() As String
+            Get
+                Return ResourceManager.GetString("R60004", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60005() As String
+            Get
+                Return ResourceManager.GetString("R60005", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60006() As String
+            Get
+                Return ResourceManager.GetString("R60006", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60007() As String
+            Get
+                Return ResourceManager.GetString("R60007", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60008() As String
+            Get
+                Return ResourceManager.GetString("R60008", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60009() As String
+            Get
+                Return ResourceManager.GetString("R60009", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60010() As String
+            Get
+                Return ResourceManager.GetString("R60010", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60011() As String
+            Get
+                Return ResourceManager.GetString("R60011", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60012() As String
+            Get
+                Return ResourceManager.GetString("R60012", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60013() As String
+            Get
+                Return ResourceManager.GetString("R60013", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60014() As String
+            Get
+                Return ResourceManager.GetString("R60014", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60015() As String
+            Get
+                Return ResourceManager.GetString("R60015", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60016() As String
+            Get
+                Return ResourceManager.GetString("R60016", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60017() As String
+            Get
+                Return ResourceManager.GetString("R60017", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60018() As String
+            Get
+                Return ResourceManager.GetString("R60018", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60019() As String
+            Get
+                Return ResourceManager.GetString("R60019", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60020() As String
+            Get
+                Return ResourceManager.GetString("R60020", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60021() As String
+            Get
+                Return ResourceManager.GetString("R60021", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60022() As String
+            Get
+                Return ResourceManager.GetString("R60022", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60023() As String
+            Get
+                Return ResourceManager.GetString("R60023", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60024() As String
+            Get
+                Return ResourceManager.GetString("R60024", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60025() As String
+            Get
+                Return ResourceManager.GetString("R60025", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60026() As String
+            Get
+                Return ResourceManager.GetString("R60026", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60027() As String
+            Get
+                Return ResourceManager.GetString("R60027", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60028() As String
+            Get
+                Return ResourceManager.GetString("R60028", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60029() As String
+            Get
+                Return ResourceManager.GetString("R60029", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60030() As String
+            Get
+                Return ResourceManager.GetString("R60030", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60031() As String
+            Get
+                Return ResourceManager.GetString("R60031", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60032() As String
+            Get
+                Return ResourceManager.GetString("R60032", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60033() As String
+            Get
+                Return ResourceManager.GetString("R60033", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60034() As String
+            Get
+                Return ResourceManager.GetString("R60034", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60035() As String
+            Get
+                Return ResourceManager.GetString("R60035", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60036() As String
+            Get
+                Return ResourceManager.GetString("R60036", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60037() As String
+            Get
+                Return ResourceManager.GetString("R60037", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60038() As String
+            Get
+                Return ResourceManager.GetString("R60038", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60039() As String
+            Get
+                Return ResourceManager.GetString("R60039", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60040() As String
+            Get
+                Return ResourceManager.GetString("R60040", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60041() As String
+            Get
+                Return ResourceManager.GetString("R60041", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60042() As String
+            Get
+                Return ResourceManager.GetString("R60042", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60043() As String
+            Get
+                Return ResourceManager.GetString("R60043", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60044() As String
+            Get
+                Return ResourceManager.GetString("R60044", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60045() As String
+            Get
+                Return ResourceManager.GetString("R60045", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60046() As String
+            Get
+                Return ResourceManager.GetString("R60046", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60047() As String
+            Get
+                Return ResourceManager.GetString("R60047", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60048() As String
+            Get
+                Return ResourceManager.GetString("R60048", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60049() As String
+            Get
+                Return ResourceManager.GetString("R60049", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60050() As String
+            Get
+                Return ResourceManager.GetString("R60050", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60051() As String
+            Get
+                Return ResourceManager.GetString("R60051", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60052() As String
+            Get
+                Return ResourceManager.GetString("R60052", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60053() As String
+            Get
+                Return ResourceManager.GetString("R60053", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60054() As String
+            Get
+                Return ResourceManager.GetString("R60054", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60055() As String
+            Get
+                Return ResourceManager.GetString("R60055", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60056() As String
+            Get
+                Return ResourceManager.GetString("R60056", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60057() As String
+            Get
+                Return ResourceManager.GetString("R60057", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60058() As String
+            Get
+                Return ResourceManager.GetString("R60058", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60059() As String
+            Get
+                Return ResourceManager.GetString("R60059", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60060() As String
+            Get
+                Return ResourceManager.GetString("R60060", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60061() As String
+            Get
+                Return ResourceManager.GetString("R60061", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60062() As String
+            Get
+                Return ResourceManager.GetString("R60062", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60063() As String
+            Get
+                Return ResourceManager.GetString("R60063", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60064() As String
+            Get
+                Return ResourceManager.GetString("R60064", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60065() As String
+            Get
+                Return ResourceManager.GetString("R60065", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60066() As String
+            Get
+                Return ResourceManager.GetString("R60066", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60067() As String
+            Get
+                Return ResourceManager.GetString("R60067", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60068() As String
+            Get
+                Return ResourceManager.GetString("R60068", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60069() As String
+            Get
+                Return ResourceManager.GetString("R60069", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60072() As String
+            Get
+                Return ResourceManager.GetString("R60072", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60073() As String
+            Get
+                Return ResourceManager.GetString("R60073", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60074() As String
+            Get
+                Return ResourceManager.GetString("R60074", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60075() As String
+            Get
+                Return ResourceManager.GetString("R60075", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60076() As String
+            Get
+                Return ResourceManager.GetString("R60076", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60077() As String
+            Get
+                Return ResourceManager.GetString("R60077", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60078() As String
+            Get
+                Return ResourceManager.GetString("R60078", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60079() As String
+            Get
+                Return ResourceManager.GetString("R60079", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60080() As String
+            Get
+                Return ResourceManager.GetString("R60080", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60081() As String
+            Get
+                Return ResourceManager.GetString("R60081", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60082() As String
+            Get
+                Return ResourceManager.GetString("R60082", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60083() As String
+            Get
+                Return ResourceManager.GetString("R60083", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60084() As String
+            Get
+                Return ResourceManager.GetString("R60084", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60085() As String
+            Get
+                Return ResourceManager.GetString("R60085", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60086() As String
+            Get
+                Return ResourceManager.GetString("R60086", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60087() As String
+            Get
+                Return ResourceManager.GetString("R60087", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60088() As String
+            Get
+                Return ResourceManager.GetString("R60088", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60089() As String
+            Get
+                Return ResourceManager.GetString("R60089", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60090() As String
+            Get
+                Return ResourceManager.GetString("R60090", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60091() As String
+            Get
+                Return ResourceManager.GetString("R60091", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60092() As String
+            Get
+                Return ResourceManager.GetString("R60092", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60093() As String
+            Get
+                Return ResourceManager.GetString("R60093", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60094() As String
+            Get
+                Return ResourceManager.GetString("R60094", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString60095() As String
+            Get
+                Return ResourceManager.GetString("R60095", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString601() As String
+            Get
+                Return ResourceManager.GetString("R601", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString602() As String
+            Get
+                Return ResourceManager.GetString("R602", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString603() As String
+            Get
+                Return ResourceManager.GetString("R603", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString61() As String
+            Get
+                Return ResourceManager.GetString("R61", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString62() As String
+            Get
+                Return ResourceManager.GetString("R62", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString63() As String
+            Get
+                Return ResourceManager.GetString("R63", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6304() As String
+            Get
+                Return ResourceManager.GetString("R6304", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6305() As String
+            Get
+                Return ResourceManager.GetString("R6305", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6306() As String
+            Get
+                Return ResourceManager.GetString("R6306", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6307() As String
+            Get
+                Return ResourceManager.GetString("R6307", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6308() As String
+            Get
+                Return ResourceManager.GetString("R6308", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6309() As String
+            Get
+                Return ResourceManager.GetString("R6309", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString64() As String
+            Get
+                Return ResourceManager.GetString("R64", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString65() As String
+            Get
+                Return ResourceManager.GetString("R65", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString66() As String
+            Get
+                Return ResourceManager.GetString("R66", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString661() As String
+            Get
+                Return ResourceManager.GetString("R661", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString664() As String
+            Get
+                Return ResourceManager.GetString("R664", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString665() As String
+            Get
+                Return ResourceManager.GetString("R665", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString666() As String
+            Get
+                Return ResourceManager.GetString("R666", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString667() As String
+            Get
+                Return ResourceManager.GetString("R667", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString668() As String
+            Get
+                Return ResourceManager.GetString("R668", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString669() As String
+            Get
+                Return ResourceManager.GetString("R669", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString67() As String
+            Get
+                Return ResourceManager.GetString("R67", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString670() As String
+            Get
+                Return ResourceManager.GetString("R670", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6701() As String
+            Get
+                Return ResourceManager.GetString("R6701", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6702() As String
+            Get
+                Return ResourceManager.GetString("R6702", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6703() As String
+            Get
+                Return ResourceManager.GetString("R6703", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6704() As String
+            Get
+                Return ResourceManager.GetString("R6704", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6705() As String
+            Get
+                Return ResourceManager.GetString("R6705", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6706() As String
+            Get
+                Return ResourceManager.GetString("R6706", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6707() As String
+            Get
+                Return ResourceManager.GetString("R6707", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6708() As String
+            Get
+                Return ResourceManager.GetString("R6708", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6709() As String
+            Get
+                Return ResourceManager.GetString("R6709", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString671() As String
+            Get
+                Return ResourceManager.GetString("R671", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6710() As String
+            Get
+                Return ResourceManager.GetString("R6710", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6711() As String
+            Get
+                Return ResourceManager.GetString("R6711", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6712() As String
+            Get
+                Return ResourceManager.GetString("R6712", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6713() As String
+            Get
+                Return ResourceManager.GetString("R6713", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6714() As String
+            Get
+                Return ResourceManager.GetString("R6714", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6715() As String
+            Get
+                Return ResourceManager.GetString("R6715", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6716() As String
+            Get
+                Return ResourceManager.GetString("R6716", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString6717() As String
+            Get
+                Return ResourceManager.GetString("R6717", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString672() As String
+            Get
+                Return ResourceManager.GetString("R672", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString673() As String
+            Get
+                Return ResourceManager.GetString("R673", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString674() As String
+            Get
+                Return ResourceManager.GetString("R674", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString675() As String
+            Get
+                Return ResourceManager.GetString("R675", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString676() As String
+            Get
+                Return ResourceManager.GetString("R676", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString677() As String
+            Get
+                Return ResourceManager.GetString("R677", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString678() As String
+            Get
+                Return ResourceManager.GetString("R678", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString679() As String
+            Get
+                Return ResourceManager.GetString("R679", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString68() As String
+            Get
+                Return ResourceManager.GetString("R68", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString680() As String
+            Get
+                Return ResourceManager.GetString("R680", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString681() As String
+            Get
+                Return ResourceManager.GetString("R681", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString682() As String
+            Get
+                Return ResourceManager.GetString("R682", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString683() As String
+            Get
+                Return ResourceManager.GetString("R683", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString684() As String
+            Get
+                Return ResourceManager.GetString("R684", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString685() As String
+            Get
+                Return ResourceManager.GetString("R685", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString686() As String
+            Get
+                Return ResourceManager.GetString("R686", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString687() As String
+            Get
+                Return ResourceManager.GetString("R687", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString688() As String
+            Get
+                Return ResourceManager.GetString("R688", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString689() As String
+            Get
+                Return ResourceManager.GetString("R689", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString69() As String
+            Get
+                Return ResourceManager.GetString("R69", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString690() As String
+            Get
+                Return ResourceManager.GetString("R690", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString691() As String
+            Get
+                Return ResourceManager.GetString("R691", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString692() As String
+            Get
+                Return ResourceManager.GetString("R692", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString693() As String
+            Get
+                Return ResourceManager.GetString("R693", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString694() As String
+            Get
+                Return ResourceManager.GetString("R694", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString695() As String
+            Get
+                Return ResourceManager.GetString("R695", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString696() As String
+            Get
+                Return ResourceManager.GetString("R696", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString697() As String
+            Get
+                Return ResourceManager.GetString("R697", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString7() As String
+            Get
+                Return ResourceManager.GetString("R7", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString70() As String
+            Get
+                Return ResourceManager.GetString("R70", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString71() As String
+            Get
+                Return ResourceManager.GetString("R71", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString711() As String
+            Get
+                Return ResourceManager.GetString("R711", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString712() As String
+            Get
+                Return ResourceManager.GetString("R712", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString713() As String
+            Get
+                Return ResourceManager.GetString("R713", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString72() As String
+            Get
+                Return ResourceManager.GetString("R72", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LocalizedString73() As String
+            Get
+                Return ResourceManager.GetString("R73", resourceCulture)
+            End Get
+        End Property
+    End Class
+End Namespace

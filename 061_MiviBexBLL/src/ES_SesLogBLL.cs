@@ -1,0 +1,14 @@
+using CLDBCommon;
+using MiviBex.Model;
+using MiviBex.DAL;
+using MiviBex.Common;
+using ESCore3;
+using Newtonsoft.Json;
+
+namespace MiviBex.BLL
+{
+    public class ES_SesLogBLL
+    {
+       
+    }
+}
