@@ -6,8 +6,6 @@ Imports System.Windows.Forms
 #Else
 
 <ComClass(UseIdCardReader.ClassId, UseIdCardReader.InterfaceId, UseIdCardReader.EventsId)> _
-<ClassInterface(ClassInterfaceType.None)> _
-<Guid("c39867b6-3992-4fba-b1ad-6d81e1113ada")> _
 Public Class UseIdCardReader
     ''' <summary>
     ''' These GUIDs identify the class and interfaces to COM callers, so changing them breaks
@@ -25,7 +23,7 @@ Public Class UseIdCardReader
         Dim hs As New Hashtable
         r = ""
         ' Any result other than OK returns an empty string.
-        dr = d.showAndReturn(Environment.CurrentDirectory, hs).Equals(DialogResult.OK)
+        dr = d.showAndReturn(Environment.CurrentDirectory, hs)
         If dr Then
             r = hs(0).ToString
             If r <> "" Then
