@@ -101,7 +101,7 @@ Public Class Calculator
                 snewtoken = ReadToken(s, iAnfang, p)
                 Call replaceName(snewtoken, s, iAnfang, p)
 
-                If InStr(LCase("f1,randint"), "" & LCase(Trim(snewtoken)) & "") > 0 Then
+                If InStr(LCase(FunctionNames), "" & LCase(Trim(snewtoken)) & "") > 0 Then
 
 
                     sKette = ReadFunctionCall(s, iAnfang, p, p)

@@ -93,8 +93,8 @@ ErrorHandler:
 18:     lstart = UBound(args)
 19:     For i = 0 To lstart - 1
 23:         strTemp = args(i)
-            ' When changdaiyuan does not return 1, strTemp is reset to the raw argument.
-            If changdaiyuan(strTemp) <> 1 Then strTemp = args(i)
+            ' When ClassifyLiteral does not return 1, strTemp is reset to the raw argument.
+            If ClassifyLiteral(strTemp) <> 1 Then strTemp = args(i)
             ' Dates become OLE Automation serial numbers so they compare with plain numbers.
             If Not IsNumeric(strTemp) And IsDate(strTemp) Then
 31:             strTemp = DateAndTime.DateValue(strTemp).ToOADate()
@@ -146,7 +146,7 @@ ErrorHandler:
             ElseIf Strings.Trim(UCase(strTemp)) = "FALSE" Then
                 strTemp = 0
             Else
-                If changdaiyuan(strTemp) <> 1 Then strTemp = args(i)
+                If ClassifyLiteral(strTemp) <> 1 Then strTemp = args(i)
             End If
 
 45:         If IsNumeric(strTemp) Then
@@ -186,7 +186,7 @@ ErrorHandler:
 18:     lstart = UBound(args)
 19:     For i = 0 To lstart - 1
 23:         strTemp = args(i)
-            If changdaiyuan(strTemp) <> 1 Then strTemp = args(i)
+            If ClassifyLiteral(strTemp) <> 1 Then strTemp = args(i)
             If Not IsNumeric(strTemp) And IsDate(strTemp) Then
 31:             strTemp = DateAndTime.DateValue(strTemp).ToOADate()
             End If
@@ -236,7 +236,7 @@ ErrorHandler:
             ElseIf Strings.Trim(UCase(strTemp)) = "FALSE" Then
                 strTemp = 0
             Else
-                If changdaiyuan(strTemp) <> 1 Then strTemp = args(i)
+                If ClassifyLiteral(strTemp) <> 1 Then strTemp = args(i)
             End If
 
 44:         If IsNumeric(strTemp) Then
@@ -279,11 +279,11 @@ ErrorHandler:
 7:      dblS = args(0)
 
         If Not IsNumeric(dblS) Then
-            If changdaiyuan(dblS) <> 1 Then Return ""
+            If ClassifyLiteral(dblS) <> 1 Then Return ""
         End If
 38:     dblSig = args(1)
         If Not IsNumeric(dblSig) Then
-            If changdaiyuan(dblSig) <> 1 Then Return ""
+            If ClassifyLiteral(dblSig) <> 1 Then Return ""
         End If
 
         ' Zero on either side or mixed signs give an empty result. For example, 7 and 2 give
@@ -325,11 +325,11 @@ ErrorHandler:
         End If
 
         If Not IsNumeric(dblS) Then
-            If changdaiyuan(dblS) <> 1 Then Return ""
+            If ClassifyLiteral(dblS) <> 1 Then Return ""
         End If
 51:     dblSig = args(1)
         If Not IsNumeric(dblSig) Then
-            If changdaiyuan(dblSig) <> 1 Then Return ""
+            If ClassifyLiteral(dblSig) <> 1 Then Return ""
         End If
 
         ' For example, 7 and 2 give Int(3.5) = 3, so the result is 6. Likewise -7 and -2 give -6,
@@ -366,16 +366,16 @@ ErrorHandler:
             ' A fourth element supplies the start position. Non-numeric input falls back to 1, and
             ' values of 1 or less keep 1.
             If Not IsNumeric(str3) Then
-27:             If changdaiyuan(str3) <> 1 Then str3 = 1
+27:             If ClassifyLiteral(str3) <> 1 Then str3 = 1
             End If
 
 31:         If CDbl(str3) > 1 Then lStart = CInt(str3)
         End If
 39:     str3 = args(0)
-40:     changdaiyuan(str3)
+40:     ClassifyLiteral(str3)
 41:     str1 = str3
 43:     str3 = args(1)
-44:     changdaiyuan(str3)
+44:     ClassifyLiteral(str3)
 45:     str2 = str3
 
 46:     wVarTemp = InStr(lStart, str2, str1)
@@ -401,16 +401,16 @@ ErrorHandler:
 20:     If UBound(args) >= 3 Then
 23:         str3 = args(2)
             If Not IsNumeric(str3) Then
-27:             If changdaiyuan(str3) <> 1 Then str3 = 1
+27:             If ClassifyLiteral(str3) <> 1 Then str3 = 1
             End If
 
 31:         If CDbl(str3) > 1 Then lStart = CInt(str3)
         End If
 39:     str3 = args(0)
-40:     changdaiyuan(str3)
+40:     ClassifyLiteral(str3)
 41:     str1 = str3
 43:     str3 = args(1)
-44:     changdaiyuan(str3)
+44:     ClassifyLiteral(str3)
 45:     str2 = str3
 
 46:     Return InStr(lStart, str2, str1)
@@ -429,10 +429,10 @@ ErrorHandler:
 12:     If Not IsArray(args) Then Return False
 14:     If UBound(args) < 2 Then Return False
 19:     str3 = args(0)
-20:     changdaiyuan(str3)
+20:     ClassifyLiteral(str3)
 21:     str1 = str3
 23:     str3 = args(1)
-24:     changdaiyuan(str3)
+24:     ClassifyLiteral(str3)
 25:     str2 = str3
 
 26:     Return StrComp(str1, str2, CompareMethod.Binary) = 0
@@ -572,10 +572,10 @@ ErrorHandler:
 11:     If UBound(args) < 2 Then Return ""
 
 18:     sTemp2 = args(0)
-19:     changdaiyuan(sTemp2)
+19:     ClassifyLiteral(sTemp2)
 
 20:     sTemp = args(1)
-21:     changdaiyuan(sTemp)
+21:     ClassifyLiteral(sTemp)
 
 22:     If Not IsNumeric(sTemp) Then
 23:         lRept = 0

@@ -36,14 +36,14 @@ Partial Public Class FSet
         sArg = args(0)
         Dim tmpOX As Object
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
         TGT = sArg
 
         sArg = args(1)
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
         If Not IsNumeric(sArg) Then
@@ -54,7 +54,7 @@ Partial Public Class FSet
 
         sArg = args(2)
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
 
@@ -66,7 +66,7 @@ Partial Public Class FSet
 
         sArg = args(3)
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
         RST = sArg
@@ -114,14 +114,14 @@ ErrFunc:
         sArg = args(0)
         Dim tmpOX As Object
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
         TGT = sArg
 
         sArg = args(1)
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
         If Not IsNumeric(sArg) Then
@@ -132,7 +132,7 @@ ErrFunc:
 
         sArg = args(2)
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
 
@@ -144,7 +144,7 @@ ErrFunc:
 
         sArg = args(3)
         tmpOX = sArg
-        ResolveArg(tmpOX)
+        ClassifyLiteral(tmpOX)
         sArg = tmpOX
 
         RST = sArg
@@ -180,7 +180,7 @@ ErrFunc:
         End If
 
         IP1 = args(0)
-        If Not ResolveNumber(IP1) Then
+        If Not TryConvertToNumber(IP1) Then
             ROUND1 = ""
             Exit Function
         End If
@@ -188,14 +188,14 @@ ErrFunc:
 
         VAL1 = args(1)
         If Not IsNumeric(VAL1) Then
-            If ResolveArg(VAL1) <> 1 Then
+            If ClassifyLiteral(VAL1) <> 1 Then
                 ROUND1 = ""
                 Exit Function
             End If
         End If
         VAL1 = CInt(VAL1)
 
-        Min1 = SignOf(IP1)
+        Min1 = Sign(IP1)
 
         IP1 = Math.Abs(IP1)
 
@@ -245,7 +245,7 @@ ErrFunc:
 
 
         IP1 = args(0)
-        If Not ResolveNumber(IP1) Then
+        If Not TryConvertToNumber(IP1) Then
             ROUNDDOWN = ""
             Exit Function
         End If
@@ -253,14 +253,14 @@ ErrFunc:
 
         VAL1 = args(1)
         If Not IsNumeric(VAL1) Then
-            If ResolveArg(VAL1) <> 1 Then
+            If ClassifyLiteral(VAL1) <> 1 Then
                 ROUNDDOWN = ""
                 Exit Function
             End If
         End If
         VAL1 = CInt(VAL1)
 
-        Min1 = SignOf(IP1)
+        Min1 = Sign(IP1)
 
         IP1 = Math.Abs(IP1)
 
@@ -270,12 +270,12 @@ ErrFunc:
             IP1 = CInt(IP1)
             cVal = IP1 - (IP1 Mod (10 ^ (-1 * VAL1)))
         Else
-            cVal = RoundDigits(IP1, VAL1)
+            cVal = RoundToPlaces(IP1, VAL1)
         End If
 
         '** 절사
         If IP1 < cVal Then
-            ' If RoundDigits went up, one unit at the kept digit is taken back, so 2.57 for 2.567
+            ' If RoundToPlaces went up, one unit at the kept digit is taken back, so 2.57 for 2.567
             ' becomes 2.56. With negative digits cVal never exceeds IP1, so this never applies.
             cVal = cVal - (10 ^ (-1 * VAL1))
         End If
@@ -313,7 +313,7 @@ ErrFunc:
 
 
         IP1 = args(0)
-        If Not ResolveNumber(IP1) Then
+        If Not TryConvertToNumber(IP1) Then
             ROUNDUP = ""
             Exit Function
         End If
@@ -321,14 +321,14 @@ ErrFunc:
 
         VAL1 = args(1)
         If Not IsNumeric(VAL1) Then
-            If ResolveArg(VAL1) <> 1 Then
+            If ClassifyLiteral(VAL1) <> 1 Then
                 ROUNDUP = ""
                 Exit Function
             End If
         End If
         VAL1 = CInt(VAL1)
 
-        Min1 = SignOf(IP1)
+        Min1 = Sign(IP1)
 
         IP1 = Math.Abs(IP1)
 
@@ -336,7 +336,7 @@ ErrFunc:
             IP1 = CInt(IP1)
             cVal = IP1 - (IP1 Mod (10 ^ (-1 * VAL1)))
         Else
-            cVal = RoundDigits(IP1, VAL1)
+            cVal = RoundToPlaces(IP1, VAL1)
         End If
 
         '** 절사
@@ -380,7 +380,7 @@ ErrFunc:
         cP1 = args(0)
         If Not IsNumeric(cP1) Then
             tP1 = cP1
-            If ResolveArg(tP1) <> 1 Then
+            If ClassifyLiteral(tP1) <> 1 Then
                 MOD1 = ""
                 Exit Function
             Else
@@ -391,7 +391,7 @@ ErrFunc:
         cP2 = args(1)
         If Not IsNumeric(cP2) Then
             tP2 = cP2
-            If ResolveArg(tP2) <> 1 Then
+            If ClassifyLiteral(tP2) <> 1 Then
                 MOD1 = ""
                 Exit Function
             Else
@@ -447,8 +447,8 @@ ErrFunc:
         D1 = args(0)
         If Not IsDate(D1) Then
             tmpX = D1
-            ' Only a ResolveArg result of 2 is accepted as a date here.
-            If ResolveArg(tmpX) <> 2 Then
+            ' Only a ClassifyLiteral result of 2 is accepted as a date here.
+            If ClassifyLiteral(tmpX) <> 2 Then
                 DateDIF = ""
                 Exit Function
             Else
@@ -460,7 +460,7 @@ ErrFunc:
         D2 = args(1)
         If Not IsDate(D2) Then
             tmpX = D2
-            If ResolveArg(tmpX) <> 2 Then
+            If ClassifyLiteral(tmpX) <> 2 Then
                 DateDIF = ""
                 Exit Function
             Else
@@ -518,7 +518,7 @@ ErrFunc:
         ' none the result is True.
         For IDX = 0 To rIdx - 1
             cRes1 = args(IDX)
-            ResolveArg(cRes1)
+            ClassifyLiteral(cRes1)
             cRes1 = GetBoolVal(cRes1)
 
             If Not (cRes1) Then
@@ -549,7 +549,7 @@ ErrFunc:
         ' The last entry is never tested; with one entry or none the result is False.
         For IDX = 0 To rIdx - 1
             cRes1 = args(IDX)
-            ResolveArg(cRes1)
+            ClassifyLiteral(cRes1)
             cRes1 = GetBoolVal(cRes1)
             If (cRes1 = True) Then
                 oR1 = True
@@ -579,7 +579,7 @@ ErrFunc:
             End If
         End If
 
-        ResolveArg(tx)
+        ClassifyLiteral(tx)
         If tx = "" Then
             Value = ""
         Else
@@ -587,7 +587,7 @@ ErrFunc:
                 ' Numeric text is returned as it came, not converted to a number.
                 Value = tx
             ElseIf IsDate(tx) Then
-                Value = DateToSerial(tx)
+                Value = ToSerialDate(tx)
             Else
                 Value = ""
             End If
@@ -615,7 +615,7 @@ ErrFunc:
             End If
         End If
 
-        ResolveArg(tx)
+        ClassifyLiteral(tx)
         If tx = "" Then
             TimeValue = ""
         Else
@@ -633,7 +633,7 @@ ErrFunc:
                         tx = Mid(tx, X1 + 1)
                     End If
                 End If
-                TimeValue = DateToSerial(tx)
+                TimeValue = ToSerialDate(tx)
             Else
                 ' Text that is not a date gives "0:00", as does any error.
                 TimeValue = "0:00"

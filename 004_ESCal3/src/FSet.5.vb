@@ -50,21 +50,21 @@ ErrHandle:
         If IsNumeric(vArg) = False Then
             ' Any argument that is not numeric and does not give 1 here counts as 0 rather than
             ' stopping the calculation.
-            If (TryExcuteValue(vArg) <> 1) Then
+            If (ClassifyLiteral(vArg) <> 1) Then
                 vArg = 0
             End If
         End If
         rate1 = vArg
         vArg = args(1)
         If IsNumeric(vArg) = False Then
-            If (TryExcuteValue(vArg) <> 1) Then
+            If (ClassifyLiteral(vArg) <> 1) Then
                 vArg = 0
             End If
         End If
         nper1 = vArg
         vArg = args(2)
         If IsNumeric(vArg) = False Then
-            If (TryExcuteValue(vArg) <> 1) Then
+            If (ClassifyLiteral(vArg) <> 1) Then
                 vArg = 0
             End If
         End If
@@ -75,7 +75,7 @@ ErrHandle:
         Else
             vArg = args(3)
             If IsNumeric(vArg) = False Then
-                If (TryExcuteValue(vArg) <> 1) Then
+                If (ClassifyLiteral(vArg) <> 1) Then
                     vArg = 0
                 End If
             End If
@@ -86,7 +86,7 @@ ErrHandle:
         Else
             vArg = args(4)
             If IsNumeric(vArg) = False Then
-                If (TryExcuteValue(vArg) <> 1) Then
+                If (ClassifyLiteral(vArg) <> 1) Then
                     vArg = 0
                 End If
             End If
@@ -122,7 +122,7 @@ ErrHandle:
         ' Calling with no arguments raises an error here, which returns 0 through the handler.
         vDate = args(0)
         If IsDate(vDate) = False Then
-            If (TryExcuteValue(vDate) <> 2) Then
+            If (ClassifyLiteral(vDate) <> 2) Then
                 DATEVALUE1 = 0
                 Exit Function
             End If
@@ -169,7 +169,7 @@ ErrHandle:
         ' CDate reads the text with the current culture's date rules, and text it cannot parse
         ' returns 0.
         aDate = CDate(vDate)
-        DATEVALUE1 = DateToValue(CStr(aDate))
+        DATEVALUE1 = ToSerialDate(CStr(aDate))
 
         Exit Function
 
@@ -209,7 +209,7 @@ ErrHandle:
         '----1st----
         vDate1 = args(0)
         If IsDate(vDate1) = False Then
-            If (TryExcuteValue(vDate1) <> 2) Then
+            If (ClassifyLiteral(vDate1) <> 2) Then
                 DAYS360 = 0
                 Exit Function
             End If
@@ -246,7 +246,7 @@ ErrHandle:
         '----2nd----
         vDate2 = args(1)
         If IsDate(vDate2) = False Then
-            If (TryExcuteValue(vDate2) <> 2) Then
+            If (ClassifyLiteral(vDate2) <> 2) Then
                 DAYS360 = 0
                 Exit Function
             End If

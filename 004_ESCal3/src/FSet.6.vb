@@ -22,7 +22,7 @@ Partial Public Class FSet
         Dim tp As Object
         tp = args(0)
         If IsDate(tp) = False Then
-            If ESTYPE(tp) <> DATATYPE.dataDate Then
+            If ClassifyLiteral(tp) <> DATATYPE.dataDate Then
                 EDATE = 0
                 Exit Function
             End If
@@ -33,7 +33,7 @@ Partial Public Class FSet
 
         tp = args(1)
         If IsNumeric(tp) = False Then
-            If ESTYPE(tp) <> DATATYPE.dataNumber Then
+            If ClassifyLiteral(tp) <> DATATYPE.dataNumber Then
                 EDATE = 0
                 Exit Function
             End If
@@ -79,7 +79,7 @@ Partial Public Class FSet
 
         If DD(2) = 31 Then
 
-            If InStr(lSmlDate, dat(1)) Then
+            If InStr(lSmlDate, "," & dat(1) & ",") Then
                 dat(2) = 30
             ElseIf dat(1) = 2 Then
                 If Leap = True Then
@@ -121,7 +121,7 @@ ERR_RTN:
         Dim tp As Object
         tp = args(0)
         If IsDate(tp) = False Then
-            If ESTYPE(tp) <> DATATYPE.dataDate Then
+            If ClassifyLiteral(tp) <> DATATYPE.dataDate Then
                 EOMONTH = 0
                 Exit Function
             End If
@@ -132,7 +132,7 @@ ERR_RTN:
 
         tp = args(1)
         If IsNumeric(tp) = False Then
-            If ESTYPE(tp) <> DATATYPE.dataNumber Then
+            If ClassifyLiteral(tp) <> DATATYPE.dataNumber Then
                 EOMONTH = 0
                 Exit Function
             End If

@@ -21,7 +21,7 @@ Partial Public Class FSet
         Dim SDATE
         SDATE = args(0)
         If Not IsDate(SDATE) Then
-            If ChkNum(SDATE) <> 2 Then Exit Function
+            If ClassifyLiteral(SDATE) <> 2 Then Exit Function
         End If
         If SDATE Like "########" Or SDATE Like "#######" Or SDATE Like "000#####" Or SDATE Like "00######" Or SDATE Like "000#/##/##" Or SDATE Like "00#/##/##" Or SDATE Like "000#.##.##" Or SDATE Like "00#.##.##" Or SDATE Like "00#-##-##" Or SDATE Like "000#-##-##" Or SDATE Like "00####" Or SDATE Like "000####" Then
             tS(0) = VB.Left(SDATE, 2)
@@ -43,7 +43,7 @@ Partial Public Class FSet
         Dim EDATE
         EDATE = args(1)
         If Not IsDate(EDATE) Then
-            If ChkNum(EDATE) <> 2 Then Exit Function
+            If ClassifyLiteral(EDATE) <> 2 Then Exit Function
         End If
         If EDATE Like "########" Or EDATE Like "#######" Or EDATE Like "000#####" Or EDATE Like "00######" Or EDATE Like "000#/##/##" Or EDATE Like "00#/##/##" Or EDATE Like "000#.##.##" Or EDATE Like "00#.##.##" Or EDATE Like "00#-##-##" Or EDATE Like "000#-##-##" Or EDATE Like "00####" Or EDATE Like "000####" Then
             tE(0) = VB.Left(EDATE, 2)
@@ -61,7 +61,7 @@ Partial Public Class FSet
 
         If s > 2 Then
             If Not IsNumeric(args(2)) Then
-                If ChkNum(args(2)) <> 1 Then Exit Function
+                If ClassifyLiteral(args(2)) <> 1 Then Exit Function
             End If
             ' Fix truncates the basis, so 1.9 counts as 1. Any basis outside 0 to 4 returns 0.
             If Fix(args(2)) < 0 Or Fix(args(2)) > 4 Then Exit Function
@@ -119,7 +119,7 @@ ErrLine:
         On Error GoTo ErrHandle
 
         If Not IsNumeric(args(0)) Then
-            If ChkNum(args(0)) <> 1 Then BIN2DEC = 0 : Exit Function
+            If ClassifyLiteral(args(0)) <> 1 Then BIN2DEC = 0 : Exit Function
         End If
         Dim LN As Integer
         LN = VB.Len(args(0))

@@ -16,8 +16,8 @@ Partial Public Class FSet
         Dim Number
         Dim varnum, arrlen, Bnum As Integer
         On Error GoTo ERR1
-        ' Non-numeric text is accepted only when tp2 reports type 1. Anything else gives 0.
-        If Not IsNumeric(args(0)) Then If tp2(args(0)) <> 1 Then Return 0
+        ' Non-numeric text is accepted only when ClassifyLiteral reports type 1. Anything else gives 0.
+        If Not IsNumeric(args(0)) Then If ClassifyLiteral(args(0)) <> 1 Then Return 0
         arrlen = UBound(args)
         If Len(args(0)) > 10 Then Return 0
         b(0) = args(0)
@@ -27,7 +27,7 @@ Partial Public Class FSet
         ' The last element of args is not a formula argument. UBound = 2 therefore means that
         ' places was supplied.
         If arrlen >= 2 Then
-            If Not (IsNumeric(args(1))) Then If tp2(args(1)) <> 1 Then Return 0
+            If Not (IsNumeric(args(1))) Then If ClassifyLiteral(args(1)) <> 1 Then Return 0
             If args(1) < 0 Then Return 0
             ' Padding and the places check apply only to non-negative inputs. For a negative
             ' 10-digit input, places is ignored.
@@ -58,7 +58,7 @@ ERR1:
         Dim Number
         Dim varnum, arrlen, Bnum As Integer
         On Error GoTo ERR1
-        If Not IsNumeric(args(0)) Then If tp2(args(0)) <> 1 Then Return 0
+        If Not IsNumeric(args(0)) Then If ClassifyLiteral(args(0)) <> 1 Then Return 0
         arrlen = UBound(args)
         If Len(args(0)) > 10 Then Return 0
         b(0) = args(0)
@@ -67,7 +67,7 @@ ERR1:
         ' Only the last five octal digits of the converted value are kept for a negative input.
         If Len(args(0)) = 10 Then If Left(args(0), 1) = 1 Then Number = 9670.ToString & Right(Number, 5)
         If arrlen >= 2 Then
-            If Not (IsNumeric(args(1))) Then If tp2(args(1)) <> 1 Then Return 0
+            If Not (IsNumeric(args(1))) Then If ClassifyLiteral(args(1)) <> 1 Then Return 0
             If args(1) < 0 Then Return 0
             ' As in BIN2HEX, places is checked and padded only for non-negative inputs.
             If Not (Len(args(0)) = 10 And Left(args(0), 1) = 1) Then
@@ -97,9 +97,9 @@ ERR1:
         If Not IsArray(args) Then Return 0
         Dim arrlen As Integer
         arrlen = UBound(args)
-        If Not IsNumeric(args(0)) Then If tp2(args(0)) <> 1 Then Return 0
+        If Not IsNumeric(args(0)) Then If ClassifyLiteral(args(0)) <> 1 Then Return 0
         real_num = args(0)
-        If Not (IsNumeric(args(1))) Then If tp2(args(1)) <> 1 Then Return 0
+        If Not (IsNumeric(args(1))) Then If ClassifyLiteral(args(1)) <> 1 Then Return 0
         i_num = args(1)
         ' Only two suffix values are accepted. Any other suffix gives 0.
         If (arrlen = 2 Or (arrlen > 2 And args(2) = 9690.ToString)) Then
@@ -151,7 +151,7 @@ ERR1:
         Dim varnum, counter As Integer
         Dim varlen As Long
         On Error GoTo ERR1
-        If Not IsNumeric(args(0)) Then If tp2(args(0)) <> 1 Then Return 0
+        If Not IsNumeric(args(0)) Then If ClassifyLiteral(args(0)) <> 1 Then Return 0
         varlen = UBound(args)
         ' The range -512..511 is what ten two's complement bits can hold. It also keeps at most
         ' nine digits in binary(0..8).
@@ -200,7 +200,7 @@ ERR1:
         ' UBound > 1 means places was passed. Padding applies only to non-negative numbers, and a
         ' places value below the digit count gives 0.
         If varlen > 1 Then
-            If Not IsNumeric(args(1)) Then If tp2(args(1)) <> 1 Then Return 0
+            If Not IsNumeric(args(1)) Then If ClassifyLiteral(args(1)) <> 1 Then Return 0
             If Val(args(1)) < 0 Then Return 0
             If Fix(Val(args(0))) >= 0 Then
                 If Val(args(1)) < Len(DEC2BIN) Then
@@ -219,6 +219,7 @@ ERR1:
 ERR1:
         Return 0
     End Function
+#If False Then ' one copy is built: the fuller one in 062_ESCal3/src/FSet.vb
     Function TEXT(ParamArray args())
         '將數值轉換為按指定數字格式表示的文本 
         '語法TEXT(value, format_text)
@@ -240,11 +241,11 @@ ERR1:
         ' Both value and format_text are required. Otherwise the result is an empty string.
         If arrlen < 1 Then Return ""
         value = args(0)
-        tp2(value)
+        ClassifyLiteral(value)
         timevalue = value
         If arrlen < 1 Then Return timevalue
         format_text = args(1)
-        tp2(format_text)
+        ClassifyLiteral(format_text)
 
         ' Numeric input is formatted as Double. Date input first has its format text rewritten.
         ' Other input is passed to Format unchanged.
@@ -283,6 +284,7 @@ ERR1:
         ' On any error, the input value is returned unformatted.
         Return timevalue
     End Function
+#End If
     Function WEEKNUM(ParamArray args())
         '返回一個數字，該數字代表一年中的第幾周。
         'WEEKNUM(serial_num, return_type)
@@ -313,8 +315,8 @@ ERR1:
         Dim returntype As Integer
         arrlen = UBound(args)
         value = args(0)
-        ' Input that is neither a date nor tp2 type 2 leaves weekCount at 0.
-        If IsDate(value) OrElse tp2(value) = 2 Then
+        ' Input that is neither a date nor ClassifyLiteral type 2 leaves weekCount at 0.
+        If IsDate(value) OrElse ClassifyLiteral(value) = 2 Then
             value = CType(value, DateTime)
             shift = 1
             ' return_type is present only when UBound > 1. Unlisted types keep starttday 0, so the
@@ -396,7 +398,7 @@ ERR1:
                 ' Non-numeric values are skipped. Because of this, k is checked again against the
                 ' count actually collected.
                 If IsNumeric(args(varnum)) Then
-                    CollAddDouble(varArr, CType(args(varnum), Double))
+                    InsertSorted(varArr, CType(args(varnum), Double))
                 End If
             Next
             If k > varArr.Count Then
@@ -405,7 +407,7 @@ ERR1:
             End If
 
             ' Collection indexes start at 1. For 5 items and k = 2, this takes item 4. That is the
-            ' k-th largest only if CollAddDouble keeps the items in ascending order.
+            ' k-th largest only if InsertSorted keeps the items in ascending order.
             Return varArr.Item(varArr.Count - k + 1)
         End If
 

@@ -24,7 +24,7 @@ Partial Public Class FSet
 
 		For i = 0 To arglast - 2
 			If IsNumeric(args(i)) Then
-				AddToTempCol(stlist, CDbl(args(i)))
+				InsertSorted(stlist, CDbl(args(i)))
 			End If
 		Next
 		If pos > stlist.Count Then Return strErrValue
@@ -53,8 +53,8 @@ no_name:
 		x = x \ 2 ' only do half
 
 		For i = 1 To x
-			t1 = GetNumericValue(args(i - 1))
-			t2 = GetNumericValue(args(i - 1 + x))
+			t1 = ToBooleanNumber(args(i - 1))
+			t2 = ToBooleanNumber(args(i - 1 + x))
 			total += CDbl(t1) * CDbl(t2)
 		Next
 		Return total
@@ -65,11 +65,13 @@ no:
 	Public Function SEARCH(ByVal ParamArray args() As Object) As Object
 		Return ""
 	End Function
+#If False Then ' one copy is built: the fuller one in 062_ESCal3/src/FSet.vb
 	Public Function ISERROR(ByVal ParamArray args() As Object) As Object
 		If (IsNothing(args)) Then Return True
 		If args(0) = _e(9934) OrElse args(0) = _e(9952) Then Return True
 		Return False
 	End Function
+#End If
 	Public Function Year1(ByVal ParamArray args() As Object) As Object
 		Dim r As Object = 1900
 		On Error GoTo handler
@@ -107,6 +109,7 @@ out:
 handler:
 		Resume out
 	End Function
+#If False Then ' one copy is built: the fuller one in 062_ESCal3/src/FSet.vb
 	Public Function GetBoolVal(ByVal val As Object) As Boolean
 		If (TypeOf (val) Is Boolean) Then Return val
 		If (val Is Nothing) Then Return False
@@ -132,6 +135,8 @@ handler:
 		End Try
 		Return False
 	End Function 'GetBoolVal
+#End If
+#If False Then ' one copy is built: the fuller one in 062_ESCal3/src/FSet.vb
 	Public Function Trunc(ByVal ParamArray args() As Object) As Object
 		' sample: TRUNC(1.5782, 2) => 1.57
 		Dim factor, p1, p2, retval As Object
@@ -188,6 +193,7 @@ done:
 		End Try
 		Return retval
 	End Function
+#End If
 	Public Function RANDBETWEEN(ByVal ParamArray args() As Object) As Integer
 		Dim num1, num2 As Integer
 		Try

@@ -4,6 +4,7 @@ Option Explicit On
 Partial Public Class FSet
 	
 	' 金額を大写しに変換
+#If False Then ' one copy is built: the fuller one in 062_ESCal3/src/FSet.vb
 	Function ESF_mnyToCap(ParamArray args() As Object) As String
 		Dim wkval, wkstr, wstr1(), wstr10(), ret, wdec As String
 		Dim rsw, nsw As Boolean
@@ -18,7 +19,7 @@ Partial Public Class FSet
         wkval = CStr(args(0))
 
         If IsNumeric(wkval) = False Then
-            If chkesc(wkval) <> 1 Then
+            If ClassifyLiteral(wkval) <> 1 Then
                 Return ""
             End If
         End If
@@ -167,6 +168,7 @@ ESF_mnyToCap:
 		Return ret
 
 	End Function
+#End If
 
 	' 金額を英語表記に変換
 	Function ESF_mnyToUSCap(ParamArray args() As Object) As String
@@ -187,7 +189,7 @@ ESF_mnyToCap:
 
         '入力チェック
         If IsNumeric(buffer2) = False Then
-            Dim res As Integer = chkesc(buffer2)
+            Dim res As Integer = ClassifyLiteral(buffer2)
             If res <> 1 Then GoTo ESF_mnyToUSCap
         End If
 

@@ -29,18 +29,18 @@ Partial Public Class FSet
         ' Two arguments return the first one alone, with no separator applied.
         If m < 2 Then
             temps = args(0)
-            AnaString(temps)
+            ClassifyLiteral(temps)
             result = temps
             ESF_Combine = result
             Exit Function
         End If
 
         tempc = args(m - 1)
-        AnaString(tempc)
+        ClassifyLiteral(tempc)
 
         For i = 0 To m - 2
             temps = args(i)
-            AnaString(temps)
+            ClassifyLiteral(temps)
             tempa = temps
             ' Empty items add no separator, so no doubled or leading separator appears.
             If Not tempa = "" Then
@@ -62,7 +62,7 @@ err1:
         Dim m, numc As Integer
         Dim i As Integer
         Dim chinese, result, c, p As String
-        AnaString(temps)
+        ClassifyLiteral(temps)
         chinese = temps
         m = UBound(args)
         Dim argc As String
@@ -72,7 +72,7 @@ err1:
             numc = 0
         Else
             argc = args(1)
-            AnaString(argc)
+            ClassifyLiteral(argc)
             If Not IsNumeric(argc) Then
                 numc = 0
             Else
@@ -215,9 +215,9 @@ err1:
             End If
             If (Not IsNumeric(tempif2)) And Not tempif2 = "" Then
                 If Left(tempif2, 1) <> ConstSet.mConst(6998) Then
-                    ' A text operand that ParseToken returns unchanged is wrapped in mConst(7004)
+                    ' A text operand that ReadToken returns unchanged is wrapped in mConst(7004)
                     ' and mConst(7010), so the Calculator reads it as one value.
-                    If tempif2 = cc.ParseToken(tempif2, 1, muti) Then
+                    If tempif2 = cc.ReadToken(tempif2, 1, muti) Then
                         tempif2 = ConstSet.mConst(7004) & tempif2 & ConstSet.mConst(7010)
                         sif2 = sif1 & tempif2
                     End If
@@ -239,7 +239,7 @@ err1:
                         tempc = 1
                     ElseIf Trim(UCase(tempc)) = ConstSet.mConst(7028) Then
                         tempc = 0
-                    ElseIf AnaString(tempc) <> 1 Then
+                    ElseIf ClassifyLiteral(tempc) <> 1 Then
                         tempc = args(m + i + 1)
                     End If
                     If IsNumeric(tempc) Then sum = sum + tempc
@@ -257,7 +257,7 @@ err1:
                         tempc = 1
                     ElseIf Trim(UCase(tempc)) = ConstSet.mConst(7078) Then
                         tempc = 0
-                    ElseIf AnaString(tempc) <> 1 Then
+                    ElseIf ClassifyLiteral(tempc) <> 1 Then
                         tempc = args(m + i + 1)
                     End If
                     If IsNumeric(tempc) Then sum = sum + tempc
@@ -294,7 +294,7 @@ err1:
                 temp = 1
             ElseIf Trim(UCase(temp)) = ConstSet.mConst(7104) Then
                 temp = 0
-            ElseIf AnaString(temp) <> 1 Then
+            ElseIf ClassifyLiteral(temp) <> 1 Then
                 temp = args(i)
             End If
             If IsNumeric(temp) Then
@@ -330,7 +330,7 @@ err1:
             If IsNumeric(temp) Then
                 result = result + temp
                 c = c + 1
-            ElseIf AnaString(temp) = 1 Then
+            ElseIf ClassifyLiteral(temp) = 1 Then
                 result = result + temp
                 c = c + 1
             End If
@@ -364,7 +364,7 @@ err1:
                 temp = 1
             ElseIf Trim(UCase(temp)) = ConstSet.mConst(7142) Then
                 temp = 0
-            ElseIf AnaString(temp) <> 1 Then
+            ElseIf ClassifyLiteral(temp) <> 1 Then
                 temp = args(i)
             End If
             If IsNumeric(temp) Then
@@ -396,7 +396,7 @@ err1:
             temp = args(i)
             If IsNumeric(temp) Then
                 result = result + 1
-            ElseIf AnaString(temp) = 1 Then
+            ElseIf ClassifyLiteral(temp) = 1 Then
                 result = result + 1
             End If
         Next

@@ -257,6 +257,7 @@ Partial Public Class FSet
     ''' <param name="args"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+#If False Then ' one copy is built: the one in 004_ESCal3/src
     Function ESF_pinyin(ParamArray args() As Object)
         If Not IsArray(args) Then Return ""
         Dim mny As String = CStr(args(0))
@@ -304,6 +305,7 @@ Partial Public Class FSet
         Next
         Return outP
     End Function
+#End If
 
     Private Shared Function ToPinYin(ByVal p As String) As String
         Dim str As String = ""
@@ -430,7 +432,7 @@ Partial Public Class FSet
         End If
         If Not IsNumeric(operand) And Not operand = "(null)" Then
             If Left(operand, 1) <> Chr(34) Then
-                If operand = calc.IndexOf(operand, 1, 0) Then
+                If operand = calc.ReadToken(operand, 1, 0) Then
                     operand = Chr(34) & operand & Chr(34)
                     p = op & operand
                 End If
@@ -541,9 +543,11 @@ Partial Public Class FSet
     ''' <param name="args"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+#If False Then ' one copy is built: the one in 004_ESCal3/src
     Function SEARCH(ParamArray args() As Object)
         Return ""
     End Function
+#End If
     ''' <summary>
     ''' 是否引用错误·
     ''' </summary>
@@ -672,6 +676,7 @@ Partial Public Class FSet
     ''' <param name="args"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+#If False Then ' one copy is built: the one in 004_ESCal3/src
     Function RANDBETWEEN(ParamArray args() As Object) As Integer
         Try
             Dim min As Integer, max As Integer
@@ -682,6 +687,7 @@ Partial Public Class FSet
             Return 0
         End Try
     End Function
+#End If
     ''' <summary>
     ''' 返回一个数字在数字列表中的排位
     '''  Rank    序数
@@ -690,6 +696,7 @@ Partial Public Class FSet
     ''' <param name="args"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+#If False Then ' one copy is built: the one in 004_ESCal3/src
     Function RANK(ParamArray args() As Object)
         Dim ascending As Boolean = False
         Dim hasOrder As Boolean = False
@@ -727,6 +734,7 @@ Partial Public Class FSet
             Return ""
         End Try
     End Function
+#End If
     ''' <summary>
     ''' 货币数字格式转换
     ''' </summary>
@@ -1040,7 +1048,7 @@ Partial Public Class FSet
                 End If
                 If Not IsNumeric(operand) And Not operand = Chr(34) & "(null)" & Chr(34) Then
                     If Not Left(operand, 1) = Chr(34) Then
-                        If operand = c.IndexOf(operand, 1, i) Then
+                        If operand = c.ReadToken(operand, 1, i) Then
                             operand = Chr(34) & operand & Chr(34)
                             val1 = operators & operand
                         End If

@@ -304,7 +304,7 @@ namespace ESCalCln10
 
             // The workbook is written to memory first, so that styles.xml can be patched in the
             // zip package before anything reaches the disk.
-            m_oBook.Write(memoryStream);
+            m_oBook.Write(memoryStream, true);
 
             if (charset2NonZero)
             {
@@ -1856,7 +1856,7 @@ namespace ESCalCln10
 
         private int GetColumnWidth(ISheet sh, int c)
         {
-            int w = sh.GetColumnWidth(c);
+            int w = (int)sh.GetColumnWidth(c);
             if (w == 0)
             {
                 // A width of 0 is replaced by this fixed default, so the size calculations never

@@ -62,4 +62,19 @@ namespace ESCalCln10.Public
         /// </summary>
         cross,
     }
+
+    /// <summary>
+    /// 交叉表字段的表头标记（字段的 "hm" 属性）：0 为数据点。
+    /// </summary>
+    public enum CESEnum_HmType
+    {
+        /// <summary>
+        /// 行表头
+        /// </summary>
+        esRowHead = 1,
+        /// <summary>
+        /// 列表头
+        /// </summary>
+        esColHead = 2,
+    }
 }
