@@ -232,7 +232,8 @@ public partial class MainForm : Form
         col.HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleCenter;
         col.HeaderText = header;
         col.Name = header;
-        col.Width = width;
+        // Widths under MinimumWidth are raised to it, as .NET does (Mono throws instead).
+        col.Width = Math.Max(width, col.MinimumWidth);
         col.Visible = (width != 0);
         // Hidden columns cannot be sorted, so sorting is offered only on visible columns.
         col.SortMode = col.Visible ? DataGridViewColumnSortMode.Automatic : DataGridViewColumnSortMode.NotSortable;
@@ -373,9 +374,9 @@ public partial class MainForm : Form
             {
                 grd.RowCount++;
                 // A failed item shows the repair link. A passed item shows "re-register" only for
-                // client10shim, and is blank otherwise. The click handler compares against this
-                // same localized text.
-                string s =de.State? (de.SubObj == DetectObject_Sub.client10shim ? ResourceExternal.LoadResString(70646, "重新注册") : "") : ResourceExternal.LoadResString(70605, "修复");
+                // the JalbeLiaShim add-in (Excel or Wps), and is blank otherwise. The click handler
+                // compares against this same localized text.
+                string s =de.State? ((de.SubObj == DetectObject_Sub.JalbeLiaShim || de.SubObj == DetectObject_Sub.JalbeLiaShim_Wps) ? ResourceExternal.LoadResString(70646, "重新注册") : "") : ResourceExternal.LoadResString(70605, "修复");
                 // The last three values fill the hidden columns: main object, sub object, and
                 // state as 1 for passed or 0 for failed.
                 SetRow(grd.RowCount - 1, DetectObject.GetSubObjectName(de.SubObj), de.ResultMsgF, s, (int)item, (int)de.SubObj, de.State ? 1 : 0);
@@ -403,7 +404,7 @@ public partial class MainForm : Form
         if (m_iCurrObj == DetectObject_Main.none || detectObject == m_iCurrObj)
         {
             grd.RowCount++;
-            string s =rs.State? (rs.SubObj == DetectObject_Sub.client10shim ? ResourceExternal.LoadResString(70646, "重新注册") : "") : ResourceExternal.LoadResString(70605, "修复");
+            string s =rs.State? ((rs.SubObj == DetectObject_Sub.JalbeLiaShim || rs.SubObj == DetectObject_Sub.JalbeLiaShim_Wps) ? ResourceExternal.LoadResString(70646, "重新注册") : "") : ResourceExternal.LoadResString(70605, "修复");
             SetRow(grd.RowCount - 1, DetectObject.GetSubObjectName(rs.SubObj), rs.ResultMsgF, s, (int)detectObject, (int)rs.SubObj, rs.State ? 1 : 0);
         }
 
@@ -808,7 +809,7 @@ public partial class MainForm : Form
             ChangeControlState(true);
             int i = CurrentRowIndex(); //获取当前行的行号
 
-            // Re-registering a passed client10shim only shows the message. It does not change the
+            // Re-registering a passed JalbeLiaShim only shows the message. It does not change the
             // stored result or the grid.
             if (GetText(i, (int)CESEnum_gh.Repair) == ResourceExternal.LoadResString(70646, "重新注册"))
             {
