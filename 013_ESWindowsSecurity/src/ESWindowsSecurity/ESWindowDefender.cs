@@ -14,7 +14,7 @@ namespace ESWindowsSecurity
             {
                 exists = false;
                 string ip_mask = remoteAddresses + "/255.255.255.255";
-                NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"));
+                NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(typeof(NetFwTypeLib.FwPolicy2));
                 if (firewallPolicy != null && firewallPolicy.Rules.Count > 0)
                 {
                     foreach (NetFwTypeLib.INetFwRule rule in firewallPolicy.Rules)
@@ -35,7 +35,7 @@ namespace ESWindowsSecurity
                 }
                 // No rule named kRuleName was found, so create it to block inbound traffic on any
                 // protocol and interface.
-                NetFwTypeLib.INetFwRule firewallRule = (NetFwTypeLib.INetFwRule)Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwRule"));
+                NetFwTypeLib.INetFwRule firewallRule = (NetFwTypeLib.INetFwRule)Activator.CreateInstance(typeof(NetFwTypeLib.FwRule));
                 firewallRule.Name = kRuleName;
                 firewallRule.Description = "禁止指定IP访问本机";
                 firewallRule.Direction = NetFwTypeLib.NET_FW_RULE_DIRECTION_.NET_FW_RULE_DIR_IN;
@@ -73,7 +73,7 @@ namespace ESWindowsSecurity
             lock (thisLock)
             {
                 remoteAddresses = remoteAddresses + "/255.255.255.255";
-                NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"));
+                NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(typeof(NetFwTypeLib.FwPolicy2));
                 foreach (NetFwTypeLib.INetFwRule rule in firewallPolicy.Rules)
                 {
                     if (rule.Name == kRuleName)
@@ -109,7 +109,7 @@ namespace ESWindowsSecurity
         /// </summary>
         public static string GetBlockedIPs()
         {
-            NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"));
+            NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(typeof(NetFwTypeLib.FwPolicy2));
             foreach (NetFwTypeLib.INetFwRule rule in firewallPolicy.Rules)
             {
                 if (rule.Name == kRuleName)
@@ -127,7 +127,7 @@ namespace ESWindowsSecurity
         /// </summary>
         public static bool DeleteRule()
         {
-            NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"));
+            NetFwTypeLib.INetFwPolicy2 firewallPolicy = (NetFwTypeLib.INetFwPolicy2)Activator.CreateInstance(typeof(NetFwTypeLib.FwPolicy2));
 
             try
             {
@@ -144,8 +144,8 @@ namespace ESWindowsSecurity
 
         private static NetFwTypeLib.INetFwMgr GetFirewallManager()
         {
-            // Creates the INetFwMgr object by CLSID; it is used only by the enabled check below.
-            Type objectType = Type.GetTypeFromCLSID(new Guid("{304CE942-6E39-40D8-943A-B913C40C9CD4}"));
+            // Creates the INetFwMgr object; it is used only by the enabled check and EnableFW below.
+            Type objectType = typeof(NetFwTypeLib.FwMgr);
             return Activator.CreateInstance(objectType) as NetFwTypeLib.INetFwMgr;
         }
 
@@ -154,6 +154,11 @@ namespace ESWindowsSecurity
             NetFwTypeLib.INetFwMgr fwMgr = GetFirewallManager();
             // Reports only the current profile; other profiles are not checked.
             return fwMgr.LocalPolicy.CurrentProfile.FirewallEnabled;
+        }
+
+        public static void EnableFW()
+        {
+            GetFirewallManager().LocalPolicy.CurrentProfile.FirewallEnabled = true;
         }
 
 

@@ -100,7 +100,7 @@ namespace ESWindowsSecurity
         //加载
         private void Form1_Load(object sender, EventArgs e)
         {
-            this.Text = ResourceExternal.GetString("R1") + "-" + ResourceExternal.GetString("R2");
+            this.Text = ResourceExternal.LoadResString("R1", "示例安全组件") + "-" + ResourceExternal.LoadResString("R2", "系统日志监控");
             initBySetting();
 
             lblVersion.Text = string.Format(ResourceExternal.LoadResString("R3105", "示例软件技术有限公司")+ "({0})", AppSetting.version);
