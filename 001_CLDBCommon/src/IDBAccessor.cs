@@ -15,9 +15,9 @@ namespace CLDBCommon
         public unsafe CESDB.CDBAccessor* getInstance() { return m_pDBA; }
 
         /// <summary>
-        /// Reads the error number held by the native accessor.
+        /// The error number of the last call that failed; 0 after a call that succeeded.
         /// </summary>
-        public unsafe int errNumber { get { return  Module1.AccessorErrNumber(m_pDBA);} }
+        public int errNumber { get { return m_errNumber; } }
 
 
         [HandleProcessCorruptedStateExceptions()]

@@ -9,30 +9,30 @@ namespace CLDBCommon
     public partial class cESParams : System.IDisposable
     {
         unsafe CESDB.ESParams* m_pESParams;
-        public unsafe int count { get { return Module1.ParamsCount(m_pESParams); } }
+        public int count { get { return m_cols.Count; } }
 
-        public unsafe int rowCount { get { return Module1.ParamsRowCount(m_pESParams); } }
-
-        [SpecialName]
-
-        public unsafe int get_ValInt(int rowFromZero, int colFromZero) { return Module1.ParamsValInt(m_pESParams, rowFromZero, colFromZero); }
+        public int rowCount { get { return Rows; } }
 
         [SpecialName]
 
-        public unsafe double get_ValDouble(int rowFromZero, int colFromZero) { return Module1.ParamsValDouble(m_pESParams, rowFromZero, colFromZero); }
+        public unsafe int get_ValInt(int rowFromZero, int colFromZero) { return Convert.ToInt32(Item(rowFromZero, colFromZero).Value); }
 
         [SpecialName]
 
-        public unsafe System.DateTime get_ValDate(int rowFromZero, int colFromZero) { double nTime = Module1.ParamsValDouble(m_pESParams, rowFromZero, colFromZero); return System.DateTime.FromOADate(nTime); }
+        public unsafe double get_ValDouble(int rowFromZero, int colFromZero) { return Convert.ToDouble(Item(rowFromZero, colFromZero).Value); }
+
+        [SpecialName]
+
+        public unsafe System.DateTime get_ValDate(int rowFromZero, int colFromZero) { return Convert.ToDateTime(Item(rowFromZero, colFromZero).Value); }
 
         public unsafe CESDB.ESParams* getInstance() { return m_pESParams; }
 
         public unsafe void SetNumber(int number)
         {
-            Module1.ParamsSetNumber(m_pESParams, number);
+            m_number = number;
         }
 
-        public unsafe void Clear() { Module1.ParamsClear(m_pESParams); }
+        public void Clear() { m_cols.Clear(); }
 
 
 
@@ -40,20 +40,11 @@ namespace CLDBCommon
 
         public unsafe bool itemPlainText(int idxZeroBased)
         {
-            bool b = false;
-            CESDB.ESParams.ESItemDef* p = Module1.ParamsItemDef(m_pESParams, idxZeroBased);
-            // Any nonzero byte at this fixed offset in the item definition counts as plain text.
-            if (*(byte*)((long)p + 0x54) != 0) { b = true; }
-            return b;
+            return Item(0, idxZeroBased).PlainText;
         }
         public unsafe int itemDataType(int idxZeroBased)
         {
-            int typ;
-            CESDB.ESParams.ESItemDef* p = Module1.ParamsItemDef(m_pESParams, idxZeroBased);
-            // The type is read as a raw int at a fixed offset, so it depends on the native item
-            // layout.
-            typ = *(int*)((long)p + 0x24);
-            return typ;
+            return (int)Item(0, idxZeroBased).Type;
         }
 
 

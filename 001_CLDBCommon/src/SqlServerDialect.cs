@@ -1,0 +1,151 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+using Npgsql;
+
+namespace CLDBCommon
+{
+    /// <summary>
+    /// How SQL written for SQL Server runs on PostgreSQL here, settled once for every part: each
+    /// statement that a server accessor runs (whatever DBMSType its caller names) passes through
+    /// ToPostgreSql, which rewrites outside literals and comments: [name] to "name" in lower case
+    /// (as PostgreSQL folds plain names), N'x' to 'x', SELECT TOP n to LIMIT n, isnull( to
+    /// coalesce(, getdate() to localtimestamp, len( to length(, newid() to gen_random_uuid(),
+    /// @@identity and scope_identity() to lastval(), the types nvarchar, nchar, ntext, datetime
+    /// and tinyint to PostgreSQL's, and drops dbo., db.. and with (nolock). Install gives each
+    /// database the + operator on text (SQL Server's string concatenation) when an accessor first
+    /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
+    /// as SQL Server converts literals.
+    /// </summary>
+    internal static class SqlServerDialect
+    {
+        private static readonly HashSet<string> s_installed = new HashSet<string>();
+
+        internal static void Install(NpgsqlConnection conn)
+        {
+            lock (s_installed) { if (!s_installed.Add(conn.ConnectionString)) return; }
+            using (NpgsqlCommand c = conn.CreateCommand())
+            {
+                c.CommandText = "DO $$ BEGIN IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '+' " +
+                    "AND oprleft = 'text'::regtype AND oprright = 'text'::regtype) THEN " +
+                    "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat); END IF; END $$;";
+                try { c.ExecuteNonQuery(); } catch (PostgresException) { }
+            }
+        }
+
+        private static readonly Dictionary<string, string> s_words = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
+        {
+            { "isnull(", "coalesce" }, { "getdate()", "localtimestamp" }, { "len(", "length" },
+            { "newid()", "gen_random_uuid()" }, { "nvarchar", "varchar" }, { "nchar", "char" },
+            { "ntext", "text" }, { "datetime", "timestamp" }, { "tinyint", "smallint" },
+            { "@@identity", "lastval()" }, { "scope_identity()", "lastval()" },
+        };
+
+        /// <summary>Replaces the i-th ? outside literals with mark(i); n is their count.</summary>
+        internal static string Placeholders(string sql, Func<int, string> mark, ref int n)
+        {
+            StringBuilder sb = new StringBuilder(sql.Length + 16);
+            int i = 0;
+            while (i < sql.Length)
+            {
+                int j = Skip(sql, i);
+                if (j > i) { sb.Append(sql, i, j - i); i = j; continue; }
+                if (sql[i] == '?') sb.Append(mark(n++)); else sb.Append(sql[i]);
+                i++;
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>End of a literal, quoted name or comment starting at i (i itself when none starts there).</summary>
+        private static int Skip(string s, int i)
+        {
+            char c = s[i];
+            if (c == '\'' || c == '"')
+            {
+                int j = i + 1;
+                while (j < s.Length) { if (s[j] == c) { if (j + 1 < s.Length && s[j + 1] == c) j += 2; else return j + 1; } else j++; }
+                return s.Length;
+            }
+            if (c == '-' && i + 1 < s.Length && s[i + 1] == '-') { int j = s.IndexOf('\n', i); return j < 0 ? s.Length : j; }
+            if (c == '/' && i + 1 < s.Length && s[i + 1] == '*') { int j = s.IndexOf("*/", i + 2, StringComparison.Ordinal); return j < 0 ? s.Length : j + 2; }
+            return i;
+        }
+
+        private static bool At(string s, int i, string text)
+        {
+            return string.Compare(s, i, text, 0, text.Length, StringComparison.OrdinalIgnoreCase) == 0;
+        }
+
+        private static bool IsWord(char c) { return char.IsLetterOrDigit(c) || c == '_' || c == '@' || c == '#' || c == '$'; }
+
+        internal static string ToPostgreSql(string sql)
+        {
+            StringBuilder sb = new StringBuilder(sql.Length + 16);
+            // The LIMIT of a TOP waits for the end of its statement or of its parentheses.
+            Stack<string> limits = new Stack<string>();
+            Stack<int> limitDepth = new Stack<int>();
+            int depth = 0;
+            string prev = "";
+            int i = 0;
+            while (i < sql.Length)
+            {
+                char c = sql[i];
+                if ((c == 'N' || c == 'n') && i + 1 < sql.Length && sql[i + 1] == '\'' && (i == 0 || !IsWord(sql[i - 1]))) { i++; continue; }
+                int j = Skip(sql, i);
+                if (j > i) { sb.Append(sql, i, j - i); i = j; continue; }
+                if (c == '[')
+                {
+                    int k = sql.IndexOf(']', i);
+                    if (k < 0) { sb.Append(sql, i, sql.Length - i); break; }
+                    string name = sql.Substring(i + 1, k - i - 1);
+                    i = k + 1;
+                    if (name.Equals("dbo", StringComparison.OrdinalIgnoreCase) && i < sql.Length && sql[i] == '.') { i++; continue; }
+                    sb.Append('"').Append(name.ToLowerInvariant()).Append('"');
+                    prev = name;
+                    continue;
+                }
+                if (c == '(') depth++;
+                if (c == ')' || c == ';')
+                {
+                    while (limitDepth.Count > 0 && limitDepth.Peek() == depth) { limitDepth.Pop(); sb.Append(" LIMIT ").Append(limits.Pop()).Append(' '); }
+                    if (c == ')') depth--;
+                }
+                if (!IsWord(c) || (i > 0 && IsWord(sql[i - 1]))) { sb.Append(c); i++; continue; }
+                int e = i;
+                while (e < sql.Length && IsWord(sql[e])) e++;
+                string w = sql.Substring(i, e - i);
+                string wl = w.ToLowerInvariant();
+                string next = e < sql.Length ? sql.Substring(e, Math.Min(2, sql.Length - e)) : "";
+                int call = e;
+                while (call < sql.Length && char.IsWhiteSpace(sql[call])) call++;
+                if (wl == "top" && (prev == "select" || prev == "distinct" || prev == "all"))
+                {
+                    int k = e;
+                    while (k < sql.Length && char.IsWhiteSpace(sql[k])) k++;
+                    int s0 = k;
+                    if (k < sql.Length && sql[k] == '(') { k = sql.IndexOf(')', k) + 1; if (k == 0) k = sql.Length; }
+                    else while (k < sql.Length && char.IsDigit(sql[k])) k++;
+                    limits.Push(sql.Substring(s0, k - s0));
+                    limitDepth.Push(depth);
+                    i = k;
+                    prev = wl;
+                    continue;
+                }
+                if ((wl == "dbo" && next.StartsWith(".")) || next == "..") { i = e + (next == ".." ? 2 : 1); continue; }
+                if (wl == "with" && At(sql, call, "(nolock)"))
+                {
+                    i = sql.IndexOf(')', e) + 1;
+                    continue;
+                }
+                string rep;
+                if (At(sql, call, "()") && s_words.TryGetValue(wl + "()", out rep)) { sb.Append(rep); i = sql.IndexOf(')', e) + 1; }
+                else if (At(sql, call, "(") && s_words.TryGetValue(wl + "(", out rep)) { sb.Append(rep); i = e; }
+                else if (s_words.TryGetValue(wl, out rep)) { sb.Append(rep); i = e; }
+                else { sb.Append(w); i = e; }
+                prev = wl;
+            }
+            while (limits.Count > 0) sb.Append(" LIMIT ").Append(limits.Pop());
+            return sb.ToString();
+        }
+    }
+}

@@ -1,0 +1,99 @@
+using System;
+using System.IO;
+using System.Text;
+
+namespace CLDBCommon
+{
+    /// <summary>
+    /// Makes the accessors. A server accessor went through the DB proxy at server:port, which
+    /// connected with the [database] settings of its server.ini; here the accessor reads those
+    /// settings itself (dbServer, dbPort, dbUid, dbPwd, database) from server.ini in the program's
+    /// folder, or from the serverIniInfo string a caller passes (dbServer||~||dbPort||~||dbmsType
+    /// ||~||dbUid||~||dbPwd||~||dbName…), and connects to PostgreSQL. Database names are folded
+    /// to lower case, as PostgreSQL folds the names in CREATE DATABASE. A pooled connection keeps
+    /// its session (lastval(), temporary tables) between the statements of an accessor. A local
+    /// accessor is a SQLite file: fileName, or key.db in the temp folder.
+    /// </summary>
+    public class cDBAccessorCreator
+    {
+        public IDBAccessor CreateAccessor(string server, int port, object proxy, string db, string token, DBMSTypes dbmsType,
+            EnumDriverType driverType, bool isLocal, bool isWeb, string sesId, string ini = null)
+        {
+            return new IDBAccessor(ConnString(server, port, db, ini), true, dbmsType, db ?? "");
+        }
+
+        public IDBAccessor CreateAccessor(string server, int port, object proxy, string db, string token, DBMSTypes dbmsType,
+            bool isLocal, bool isWeb, string sesId, string ini)
+        {
+            return CreateAccessor(server, port, proxy, db, token, dbmsType, EnumDriverType.MSSQL, isLocal, isWeb, sesId, ini);
+        }
+
+        public IDBAccessor CreateAccessor(string server, int port, string db, string token, DBMSTypes dbmsType,
+            EnumDriverType driverType, bool isLocal, bool isWeb, string sesId)
+        {
+            return CreateAccessor(server, port, null, db, token, dbmsType, driverType, isLocal, isWeb, sesId, null);
+        }
+
+        public IDBAccessor CreateAccessor(string server, int port, string db, string token, DBMSTypes dbmsType,
+            bool isLocal, bool isWeb, string sesId, string ini)
+        {
+            return CreateAccessor(server, port, null, db, token, dbmsType, EnumDriverType.MSSQL, isLocal, isWeb, sesId, ini);
+        }
+
+        /// <summary>The DBMS type is the one in the settings.</summary>
+        public IDBAccessor CreateAccessor(string server, int port, string db, string token, bool isLocal, bool isWeb, string sesId)
+        {
+            return CreateAccessor(server, port, null, db, token, (DBMSTypes)Convert.ToInt32(Setting("dbmsType", "0")),
+                EnumDriverType.MSSQL, isLocal, isWeb, sesId, null);
+        }
+
+        public IDBAccessor CreateAccessor_Local(string key, string fileName = null)
+        {
+            if (string.IsNullOrEmpty(fileName))
+            {
+                foreach (char c in Path.GetInvalidFileNameChars()) key = key.Replace(c, '_');
+                fileName = Path.Combine(Path.GetTempPath(), key + ".db");
+            }
+            return new IDBAccessor("Data Source=" + fileName + ";Version=3", false, DBMSTypes.SQLite, key);
+        }
+
+        /// <summary>The proxy kept an accessor per session; these hold none, so nothing is left to remove.</summary>
+        public void RemoveAccessor(string server, int port, string db, string sesId) { }
+
+        /// <summary>Closes the pooled server connections, as before a database is dropped.</summary>
+        public void ClearSqlServerConns() { Npgsql.NpgsqlConnection.ClearAllPools(); }
+
+        internal static string ConnString(string server, int port, string db, string ini)
+        {
+            string[] si = string.IsNullOrEmpty(ini) ? null : ini.Split(new[] { "||~||" }, StringSplitOptions.None);
+            bool given = si != null && si.Length >= 6;
+            string host = given ? si[0] : Setting("dbServer", server);
+            string dbPort = given ? si[1] : Setting("dbPort", "5432");
+            if (string.IsNullOrEmpty(db)) db = given ? si[5] : Setting("database", "postgres");
+            return string.Format("Host={0};Port={1};Username={2};Password={3};Database={4};Timeout=15;No Reset On Close=true",
+                host, dbPort == "0" ? "5432" : dbPort, given ? si[3] : Setting("dbUid", "postgres"),
+                given ? si[4] : Setting("dbPwd", ""), db.ToLowerInvariant());
+        }
+
+        /// <summary>A key of the [database] section of server.ini in the program's folder (a web application's bin).</summary>
+        internal static string Setting(string key, string defVal)
+        {
+            string file = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini");
+            if (!File.Exists(file)) file = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, AppDomain.CurrentDomain.RelativeSearchPath ?? "", "server.ini");
+            if (!File.Exists(file)) return defVal;
+            bool inSection = false;
+            foreach (string line in File.ReadAllLines(file, Encoding.UTF8))
+            {
+                string t = line.Trim();
+                if (t.StartsWith("[")) { inSection = t.Equals("[database]", StringComparison.OrdinalIgnoreCase); continue; }
+                int eq = t.IndexOf('=');
+                if (inSection && eq > 0 && t.Substring(0, eq).Trim().Equals(key, StringComparison.OrdinalIgnoreCase))
+                {
+                    string v = t.Substring(eq + 1).Trim();
+                    return v.Length == 0 ? defVal : v;
+                }
+            }
+            return defVal;
+        }
+    }
+}
