@@ -154,13 +154,12 @@ namespace CLDBCommon
 
         /// <summary>
         /// The accessor for another database of the same server, which a caller names in a db
-        /// argument (SQL Server reached it as db.dbo.table); null for this one.
+        /// argument (SQL Server reached it as db.dbo.table, here the schema db); null for this one.
         /// </summary>
         private IDBAccessor On(string db)
         {
             if (!m_server || string.IsNullOrEmpty(db) || db.Equals(m_db, StringComparison.OrdinalIgnoreCase)) return null;
-            NpgsqlConnectionStringBuilder b = new NpgsqlConnectionStringBuilder(m_connStr) { Database = db.ToLowerInvariant() };
-            return new IDBAccessor(b.ConnectionString, true, DBMSType, db);
+            return new IDBAccessor(cDBAccessorCreator.Target(new NpgsqlConnectionStringBuilder(m_connStr), db), true, DBMSType, db);
         }
 
         private T Took<T>(IDBAccessor other, T result)

@@ -12,7 +12,9 @@ namespace CLDBCommon
     /// (as PostgreSQL folds plain names), N'x' to 'x', SELECT TOP n to LIMIT n, isnull( to
     /// coalesce(, getdate() to localtimestamp, len( to length(, newid() to gen_random_uuid(),
     /// @@identity and scope_identity() to lastval(), the types nvarchar, nchar, ntext, datetime
-    /// and tinyint to PostgreSQL's, and drops dbo., db.. and with (nolock). Install gives each
+    /// and tinyint to PostgreSQL's, db..table and db.dbo.table to db.table (each ES database is a
+    /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
+    /// enable_ignore_case_in_dquotes), and drops dbo. and with (nolock). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
     /// as SQL Server converts literals.
@@ -28,7 +30,7 @@ namespace CLDBCommon
             {
                 c.CommandText = "DO $$ BEGIN IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '+' " +
                     "AND oprleft = 'text'::regtype AND oprright = 'text'::regtype) THEN " +
-                    "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat); END IF; END $$;";
+                    "CREATE OPERATOR public.+ (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat); END IF; END $$;";
                 try { c.ExecuteNonQuery(); } catch (PostgresException) { }
             }
         }
@@ -92,7 +94,7 @@ namespace CLDBCommon
                 char c = sql[i];
                 if ((c == 'N' || c == 'n') && i + 1 < sql.Length && sql[i + 1] == '\'' && (i == 0 || !IsWord(sql[i - 1]))) { i++; continue; }
                 int j = Skip(sql, i);
-                if (j > i) { sb.Append(sql, i, j - i); i = j; continue; }
+                if (j > i) { sb.Append(c == '"' ? sql.Substring(i, j - i).ToLowerInvariant() : sql.Substring(i, j - i)); i = j; continue; }
                 if (c == '[')
                 {
                     int k = sql.IndexOf(']', i);
@@ -101,6 +103,7 @@ namespace CLDBCommon
                     i = k + 1;
                     if (name.Equals("dbo", StringComparison.OrdinalIgnoreCase) && i < sql.Length && sql[i] == '.') { i++; continue; }
                     sb.Append('"').Append(name.ToLowerInvariant()).Append('"');
+                    if (At(sql, i, "..")) { sb.Append('.'); i += 2; }
                     prev = name;
                     continue;
                 }
@@ -131,7 +134,8 @@ namespace CLDBCommon
                     prev = wl;
                     continue;
                 }
-                if ((wl == "dbo" && next.StartsWith(".")) || next == "..") { i = e + (next == ".." ? 2 : 1); continue; }
+                if (wl == "dbo" && next.StartsWith(".")) { i = e + 1; continue; }
+                if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }
                 if (wl == "with" && At(sql, call, "(nolock)"))
                 {
                     i = sql.IndexOf(')', e) + 1;

@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Text;
+using Npgsql;
 
 namespace CLDBCommon
 {
@@ -9,8 +10,8 @@ namespace CLDBCommon
     /// connected with the [database] settings of its server.ini; here the accessor reads those
     /// settings itself (dbServer, dbPort, dbUid, dbPwd, database) from server.ini in the program's
     /// folder, or from the serverIniInfo string a caller passes (dbServer||~||dbPort||~||dbmsType
-    /// ||~||dbUid||~||dbPwd||~||dbName…), and connects to PostgreSQL. Database names are folded
-    /// to lower case, as PostgreSQL folds the names in CREATE DATABASE. A pooled connection keeps
+    /// ||~||dbUid||~||dbPwd||~||dbName…), and connects to PostgreSQL, where each ES database is a
+    /// schema of ESMasterDB (see Target); names are folded to lower case, as PostgreSQL folds them. A pooled connection keeps
     /// its session (lastval(), temporary tables) between the statements of an accessor. A local
     /// accessor is a SQLite file: fileName, or key.db in the temp folder.
     /// </summary>
@@ -70,9 +71,30 @@ namespace CLDBCommon
             string host = given ? si[0] : Setting("dbServer", server);
             string dbPort = given ? si[1] : Setting("dbPort", "5432");
             if (string.IsNullOrEmpty(db)) db = given ? si[5] : Setting("database", "postgres");
-            return string.Format("Host={0};Port={1};Username={2};Password={3};Database={4};Timeout=15;No Reset On Close=true",
+            NpgsqlConnectionStringBuilder b = new NpgsqlConnectionStringBuilder(string.Format(
+                "Host={0};Port={1};Username={2};Password={3};Timeout=15;No Reset On Close=true",
                 host, dbPort == "0" ? "5432" : dbPort, given ? si[3] : Setting("dbUid", "postgres"),
-                given ? si[4] : Setting("dbPwd", ""), db.ToLowerInvariant());
+                given ? si[4] : Setting("dbPwd", "")));
+            return Target(b, db);
+        }
+
+        /// <summary>
+        /// The PostgreSQL database that holds the ES databases, each as a schema of its name, as the
+        /// code's openGauss branch lays them out (IDBMOpenGauss: CreateDB makes a schema in ESMasterDB).
+        /// </summary>
+        internal const string MasterDb = "esmasterdb";
+
+        /// <summary>
+        /// Points b at the ES database db: the schema db of ESMasterDB first on the search path
+        /// (so SQL Server's db..table reaches db.table), or ESMasterDB itself, or the server's
+        /// maintenance database postgres, in which ESMasterDB is created.
+        /// </summary>
+        internal static string Target(NpgsqlConnectionStringBuilder b, string db)
+        {
+            string name = (db ?? "").ToLowerInvariant();
+            b.Database = name == "postgres" ? name : MasterDb;
+            b.SearchPath = name == "postgres" || name == MasterDb ? "public" : name + ",public";
+            return b.ConnectionString;
         }
 
         /// <summary>A key of the [database] section of server.ini in the program's folder (a web application's bin).</summary>

@@ -7,7 +7,7 @@ using Xunit;
 namespace CLDBCommon.Tests
 {
     /// <summary>
-    /// A fresh database on the PostgreSQL that server.ini names, reached as the callers reach it:
+    /// A fresh ES database (a schema of ESMasterDB) on the PostgreSQL that server.ini names, reached as the callers reach it:
     /// through the DB proxy address of server.ini's [server] section.
     /// </summary>
     public class ServerDb
@@ -24,10 +24,15 @@ namespace CLDBCommon.Tests
             Port = int.Parse(key("port"));
             DbServer = key("dbServer");
             DbPort = int.Parse(key("dbPort"));
-            IDBAccessor master = Open("postgres");
-            string sql = "DROP DATABASE IF EXISTS " + Name + " WITH (FORCE)";
+            // Each ES database is a schema of ESMasterDB.
+            IDBAccessor server = Open("postgres");
+            string sql = "CREATE DATABASE ESMasterDB";
+            if (server.ExecQuery("SELECT 1 FROM pg_database WHERE datname = 'esmasterdb'").rowCount == 0 && !server.ExecSql(ref sql))
+                Assert.Contains("already exists", server.errDescription);
+            IDBAccessor master = Open("ESMasterDB");
+            sql = "DROP SCHEMA IF EXISTS " + Name + " CASCADE";
             Assert.True(master.ExecSql(ref sql), master.errDescription);
-            sql = "CREATE DATABASE " + Name;
+            sql = "CREATE SCHEMA " + Name;
             Assert.True(master.ExecSql(ref sql), master.errDescription);
         }
 
@@ -122,6 +127,10 @@ namespace CLDBCommon.Tests
             Assert.Equal("none!", rs.get_fieldsText("n"));
             Assert.Equal(3, rs.get_fieldsInt("l"));
             Assert.True(Math.Abs((rs.get_fieldsDate("d") - DateTime.Now).TotalMinutes) < 5);
+            // Another ES database's table, as SQL Server names it across databases.
+            IDBAccessor other = m_db.Open("ESMasterDB");
+            Assert.Equal(3, other.ExecQuery("SELECT count(*) FROM " + ServerDb.Name + "..Dialect").get_fieldsInt(0));
+            Assert.Equal(3, other.ExecQuery("SELECT count(*) FROM [" + ServerDb.Name + "].[dbo].[Dialect]").get_fieldsInt(0));
         }
 
         [Fact]
