@@ -44,9 +44,9 @@ namespace SpireHelper
         {
             //ref 为path赋值
             string fileName = "";
-            // Only a backslash counts as a separator; a path using forward slashes comes back
-            // whole as the file name, with path set to empty.
-            int pos = fileSpec.LastIndexOf('\\');
+            // A backslash or a slash counts as a separator; a bare file name comes back whole,
+            // with path set to empty.
+            int pos = fileSpec.LastIndexOfAny(new[] { '\\', '/' });
             if (pos >= 0)
             {
                 path = fileSpec.Substring(0, pos);

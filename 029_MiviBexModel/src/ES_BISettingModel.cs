@@ -1,6 +1,5 @@
 using System.Text;
 using MiviBex;
-using MiviBex.Common.ES_Session;
 using MiviBex.Common;
 using System.Xml.Serialization;
 

@@ -1,5 +1,4 @@
 using MiviBex.Common;
-using MiviBex.Common.ES_Session;
 
 namespace MiviBex.Model
 {

@@ -30,7 +30,7 @@ namespace MiviBex.Model
         /// <summary>
         /// 是否内置主题，内置主题不可删除
         /// </summary>
-        public bool BuiltIn { get; set; }
+        public bool IsSys { get; set; }
         /// <summary>
         /// 主题名称
         /// </summary>

@@ -170,7 +170,7 @@ Friend Class frmGatherFp
         Console.WriteLine(str)
         str = IO.Path.GetDirectoryName(str)
         Console.WriteLine(str)
-        str = str & "\fingerImage.bmp"
+        str = IO.Path.Combine(str, "fingerImage.bmp")
         getPicturePath = str
     End Function
 

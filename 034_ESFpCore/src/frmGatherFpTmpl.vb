@@ -194,7 +194,7 @@ Friend Class frmGatherFpTmpl
         Console.WriteLine(strPath)
         strPath = Path.GetDirectoryName(strPath)
         Console.WriteLine(strPath)
-        strPath = strPath & "\fingerImage.bmp"
+        strPath = Path.Combine(strPath, "fingerImage.bmp")
         sPath = strPath
 
         Return sPath

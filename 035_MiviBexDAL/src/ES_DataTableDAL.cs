@@ -1,13 +1,10 @@
 using MiviBex.Common;
 using MiviBex.Model;
 using Newtonsoft.Json;
-using ESBasic;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using ESBasic.Loggers;
-using ESPlus.Serialization;
 
 namespace MiviBex.DAL
 {

@@ -3,8 +3,6 @@ using MiviBex.Model;
 using MiviBex.Common;
 
 using System.Data.SqlClient;
-using ESPlus.Serialization;
-using ESBasic.Loggers;
 using MiviBex.DAL;
 
 namespace MiviBex.DAL

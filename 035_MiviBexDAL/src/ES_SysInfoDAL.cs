@@ -5,8 +5,6 @@ using System.Text;
 using MiviBex.Common;
 using MiviBex.Model;
 using Newtonsoft.Json;
-using ESPlus.Serialization;
-using ESBasic.Loggers;
 
 namespace MiviBex.DAL
 {

@@ -1,6 +1,5 @@
 using MiviBex.Common;
 using MiviBex.Model;
-using SoltaZo;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using MiviBex.Model;
 using MiviBex.Common;
 using Newtonsoft.Json;
-using ESPlus.Serialization;
-using ESBasic.Loggers;
 
 namespace MiviBex.DAL
 {

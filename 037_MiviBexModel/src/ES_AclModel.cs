@@ -8,8 +8,6 @@ using System.Web.UI.WebControls.WebParts;
 using System.Data.SqlClient;
 using System.Data.OleDb;
 using System.Data.Common;
-using ESBasic;
-using ESBasic.Loggers;
 
 namespace MiviBex.Model
 {

@@ -11,6 +11,7 @@ namespace MiviBex.Model
 	/// </summary>
 	public class ES_RttsModel
     {
+        public const string Tablename = "ES_Rtts";
         public int RttId { get; set; }
         public string RtId { get; set; }
         public int SheetId { get; set; }

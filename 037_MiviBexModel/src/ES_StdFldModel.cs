@@ -12,6 +12,7 @@ namespace MiviBex.Model
 	/// </summary>
 	public class ES_StdFldModel
 	{
+        public const string Tablename = "ES_StdFld";
 	 
 		public int FldId{get;set;}
 		public int StdId{get;set;}

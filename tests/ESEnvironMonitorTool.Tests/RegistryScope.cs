@@ -18,8 +18,16 @@ public sealed class RegistryScope : IDisposable
     private readonly string m_root;
     public readonly string AppPath;
 
+    private static readonly string[] s_products = { @"Software\Cynoren", @"Software\Microsoft\Office", @"Software\Kingsoft" };
+
     public RegistryScope()
     {
+        // What another program left in the (file-backed) registry must not count as installed.
+        foreach (string k in s_products)
+        {
+            Registry.LocalMachine.DeleteSubKeyTree(k, false);
+            Registry.CurrentUser.DeleteSubKeyTree(k, false);
+        }
         m_root = Path.Combine(Path.GetTempPath(), "esenv_" + Guid.NewGuid().ToString("N"));
         AppPath = Path.Combine(m_root, "app");
         Directory.CreateDirectory(AppPath);

@@ -451,8 +451,8 @@ namespace MiviBex.Common
                 }
                 if (sql.Contains("@@IDENTITY"))
                 {
-                    // The @@IDENTITY text is replaced by lastval.
-                    sql = sql.Replace("@@IDENTITY", "lastval");
+                    // The @@IDENTITY text is replaced by lastval().
+                    sql = sql.Replace("@@IDENTITY", "lastval()");
                 }
 
                 // Single quotes are doubled so the name stays inside the literal, e.g. O'X becomes

@@ -3,7 +3,6 @@ using System.Data;
 using System.Drawing;
 using Spire.Pdf;
 using Spire.Pdf.Graphics;
-using Spire.Pdf.Grid;
 
 namespace MiviBex.Common
 {

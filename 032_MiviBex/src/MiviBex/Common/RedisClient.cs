@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 
 using Newtonsoft.Json;
-using ServiceStack.Redis.Generic;
 using System.Data;
 
 using System.Runtime.Serialization;

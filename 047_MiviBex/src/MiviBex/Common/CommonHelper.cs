@@ -1515,5 +1515,14 @@ namespace MiviBex.Common
         }
 
         #endregion
+
+        /// <summary>
+        /// The ODBC drivers installed on this machine, for the setup page's driver list.
+        /// </summary>
+        public static List<string> GetDBDriver()
+        {
+            using (var key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SOFTWARE\ODBC\ODBCINST.INI\ODBC Drivers"))
+                return key == null ? new List<string>() : key.GetValueNames().ToList();
+        }
     }
 }

@@ -138,7 +138,7 @@ namespace MiviBex.Common
                 return null;
 
             var data = this.Data.Select(selectExpr);
-            return new PagedList<TResult>(data, this.PageIndex, this.PageSize, this.TotalItemCount);
+            return new PagedList<TResult>(data.AsQueryable(), this.PageIndex, this.PageSize, this.TotalItemCount);
         }
 
         /// <summary>
