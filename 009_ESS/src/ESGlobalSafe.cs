@@ -41,7 +41,7 @@ public class CESType_LoginRule : BOItem
     }
 
     //================================================================================
-    internal override void jIxQlWSKmu()
+    internal override void __n280381b4c8703632d91e387f()
     {
 
     }
@@ -191,7 +191,7 @@ public class ESGlobalSafe : BOItem
     }
 
     //================================================================================
-    internal override void jIxQlWSKmu()
+    internal override void __n280381b4c8703632d91e387f()
     {
         // The policy row is treated as already present, so saving this item updates it rather than
         // inserting a new row.
@@ -199,6 +199,7 @@ public class ESGlobalSafe : BOItem
     }
 }
 //
+#if DUPLICATE_COPY // the clear copy of ESGlobalSafeRepo is 028_ES/src/ESGlobalSafeRepo.cs
 public class ESGlobalSafeRepo : BOSet
 {
     const int lngTransactionTimeOut = 3000;
@@ -518,3 +519,4 @@ public class ESGlobalSafeRepo : BOSet
         }
     }
 }
+#endif

@@ -1,9 +1,3 @@
-using ESTBase;
-using ESTBase.LDAP;
-using ESTBase.OUter;
-using ESTBase.OuterService;
-using ESTBase.TencentCloud;
-using ESTBase.Utility;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -278,7 +272,7 @@ public class ESHome: BOItem
 
 
 
-  internal override void jIxQlWSKmu()
+  internal override void __n280381b4c8703632d91e387f()
   {
     ExistsInDB = true;
   }

@@ -103,7 +103,7 @@ public abstract partial class BOSet : BaseDBOperator
 
 
     //---------------------BO Connection--------------------
-    public void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")
+    public virtual void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")
     {
         // The main and sub tables are attached to the connection only after the base class has
         // opened it; attaching them earlier would leave them without one.
@@ -111,7 +111,7 @@ public abstract partial class BOSet : BaseDBOperator
         _ConnectTablesToDba();
     }
 
-    public void Connect(IDBAccessor dba)
+    public virtual void Connect(IDBAccessor dba)
     {
         m_oDba = dba;
         _ConnectTablesToDba();
@@ -126,13 +126,13 @@ public abstract partial class BOSet : BaseDBOperator
         _ConnectTablesToDba();
     }
 
-    public void JoinTrans(IDBAccessor dba)
+    public virtual void JoinTrans(IDBAccessor dba)
     {
         base.JoinTrans(dba);
         _ConnectTablesToDba();
     }
 
-    public void JoinTrans(BaseDBOperator x)
+    public virtual void JoinTrans(BaseDBOperator x)
     {
         base.JoinTrans(x);
         _ConnectTablesToDba();
@@ -597,7 +597,7 @@ public abstract partial class BOSet : BaseDBOperator
                 m_oDba.BeginQueryBatch();
             // The loop runs GetSubTableByFilter or GetSubTableByPk, and in batch mode these only
             // queue their queries.
-            bool manyOne = MainTable.IsOne2Many();
+            bool manyOne = MainTable.HasFilter();
             foreach (string tname in arrTable)
             {
                 if (manyOne)
@@ -866,7 +866,7 @@ public abstract partial class BOSet : BaseDBOperator
             bool runBatch = arrTables.Length > 1 && m_oDba.DBMSType != DBMSTypes.NotSet;
             if (runBatch)
                 m_oDba.BeginQueryBatch();
-            bool manyOne = MainTable.IsOne2Many();
+            bool manyOne = MainTable.HasFilter();
             for (int i = 0; i < arrTables.Length; i++)
             {
                 if (manyOne)

@@ -7,9 +7,9 @@ public abstract partial class BOSet : BaseDBOperator
     private const int ErrRestrictDelete = 10120;
     private const char FldSepChar = ',';
 
-    protected abstract void Init_();
-    protected abstract void GetBO_();
-    protected abstract void SetBO_();
+    protected virtual void Init_() { }
+    protected virtual void GetBO_() { }
+    protected virtual void SetBO_() { }
 
     protected BOSet()
     {

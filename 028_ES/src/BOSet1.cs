@@ -1,4 +1,3 @@
-using CESBOCommBase1;
 using CLDBCommon;
 
 /// <summary>

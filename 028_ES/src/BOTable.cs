@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using CLDBCommon;
-using TorvoVan.EioCommon;
 
 /// <summary>
 /// 功能：对数据库中的表的操作，在BOField的基础上加入表相关信息
@@ -597,7 +596,7 @@ public class BOTable:BaseDBOperator
         int newi = before ? at : at + 1;
         foreach( BOFld fld in m_oFlds.Values )
         {
-            fld.InsertValues(atInd: at, v: null, before: before, num: num);
+            fld.InsertValues(at: at, v: null, before: before, num: num);
         }
         m_nRecordNum = m_nRecordNum + num;
         return newi;
@@ -1515,7 +1514,7 @@ public class BOTable:BaseDBOperator
             where = GetWherePartByFilter( ref whereParas );
             string plainFlds = getFlds == "" ? FldNames( addBracket: true) : getFlds;
             // Top 1 from the view, with the current filters as the where clause.
-            string sql = SqlHelper.MakeSql( plainFlds, ViewSpec, where, "", false, false, 1, 0, dbtype : m_oDba.DBMSType );
+            string sql = SqlHelper.MakeSql( plainFlds, ViewSpec, where, "", false, false, 1, 0, dbms : m_oDba.DBMSType );
             if( commitQueryOrNot )
             {
                 rs = dba.CommitQuery(sql, parameters: whereParas, includeFields: false);
@@ -1577,7 +1576,7 @@ public class BOTable:BaseDBOperator
             // Paging reads from ViewName without the database prefix that ViewSpec adds.
             rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref pageCount, ref totalRecordCount,
                 plainFlds, ViewName, where, orderBy, wheres, 
-                dbMajorVersion: st.dbMajorVersion, distinct:distinct, includeFields:false);
+                st.dbMajorVersion, distinct);
             return rs;
         }
         catch (Exception e)
@@ -1609,7 +1608,7 @@ public class BOTable:BaseDBOperator
             where = GetWherePartByFilter( ref whereParas );
             plainFlds = FldNames(asAlias: asAlias, useFldExpr: useFldExpr, flds: select, dispNameAsAlias: true, 
                 addBracket: true);
-            sql = SqlHelper.MakeSql( plainFlds , ViewSpec, where, orderBy, false, distinct, topN, 0 ,dbtype : m_oDba.DBMSType );
+            sql = SqlHelper.MakeSql( plainFlds , ViewSpec, where, orderBy, false, distinct, topN, 0 ,dbms : m_oDba.DBMSType );
             if( commitQueryOrNot )
             {
                 rs = dba.CommitQuery(sql, parameters: whereParas, includeFields: false);
@@ -1982,7 +1981,7 @@ public class BOTable:BaseDBOperator
         }
         catch (Exception e)
         {
-            SetErr("BOTable.Create: " + e.Message, CESEnum_ErrType.Customed, userParameters: "");
+            SetErr("BOTable.Create: " + e.Message, CESEnum_ErrType.Customed, errSource: "");
             return false;
 
         }
@@ -2347,7 +2346,7 @@ public class BOTable:BaseDBOperator
 
             // The query is built with the MsSql dialect whatever the connection type. Any row
             // returned means another record already holds the new key.
-            sql = SqlHelper.MakeSql( fldArr[0], checkInView ? ViewSpec : TableSpec , sWhere +" and not (" + sWhere1 + ")","", false , false, 0, 0 ,dbtype:DBMSTypes.cmMsSql);
+            sql = SqlHelper.MakeSql( fldArr[0], checkInView ? ViewSpec : TableSpec , sWhere +" and not (" + sWhere1 + ")","", false , false, 0, 0 ,dbms:DBMSTypes.cmMsSql);
             rs = m_oDba.ExecQuery(sql , parameters);
             if (!rs.eof)
             {
@@ -3041,6 +3040,28 @@ public class BOTable:BaseDBOperator
 
 
     #region ---辅助方法---
+    /// <summary>
+    /// The view as a FROM item: with its database prefix (and the view name as alias) when
+    /// withDbName is set and the table has a database, else the bracketed view name alone.
+    /// </summary>
+    internal string DbViewName(bool withDbName = true, bool withAlias = true)
+    {
+        if (!withDbName || string.IsNullOrEmpty(Db))
+            return SqlHelper.AddSquareBrackets(ViewName, dba.DBMSType);
+        return GetFromSpec(true, withAlias);
+    }
+
+    /// <summary>
+    /// Puts every field back to the values it held when last read or saved.
+    /// </summary>
+    internal void RollbackChanges()
+    {
+        foreach (BOFld fld in m_oFlds.Values)
+        {
+            fld.Rollback();
+        }
+    }
+
     internal string GetFromSpec(bool bView = false, bool addTbAlias = true)
     {
         string sTbName = "";

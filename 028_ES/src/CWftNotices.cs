@@ -1,8 +1,6 @@
 using System;
 using CLDBCommon;
-using CLDBCommon.CWorkFlow;
 using System.Xml;
-using CLDBCommon.CRuleComn;
 
 /// <summary>
 ///业务定义-消息模版 -- 不区分业务授权模版和定版模版

@@ -1,6 +1,4 @@
 using System;
-using CLDBCommon.CWorkFlow;
-using CLDBCommon.CRuleComn;
 using System.Xml;
 
 /// <summary>

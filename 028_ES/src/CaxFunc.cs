@@ -1,7 +1,6 @@
 using System;
 using System.Xml;
 
-using ESBarcode;
 
 /// <summary>
 /// CAX 功能函数区（泛函，不依赖于Dpc）

@@ -5,7 +5,6 @@ using System.Text;
 using System.Web;
 using System.IO;
 using CLDBCommon;
-using ES_Exception;
 
 public class ESWebApiLogSetting : BOItem
 {
@@ -24,7 +23,7 @@ public class ESWebApiLogSetting : BOItem
         set { __SaveResponse = value; }
     }
 
-    internal override void AcceptChanges()
+    internal override void __n280381b4c8703632d91e387f()
     {
     }
 }

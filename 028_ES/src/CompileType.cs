@@ -1,10 +1,6 @@
 public enum BarCodeType : int {
     ScanFill = 20,
 }
-public enum BlogType : int {
-    InnerLink = 0,
-    Outerlink = 1,
-}
 /// <summary>
 /// Each filter chooses what the accompanying key is read as: a repository, a folder, a record or
 /// document ids.
@@ -50,6 +46,7 @@ public enum CESEnum_AclType : int {
     UpLoadFile = 4,
     UpLoadFolder = 5,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_AppNo : int {
     AdminConsole = 0,
     ExcelClient = 1,
@@ -59,6 +56,7 @@ public enum CESEnum_AppNo : int {
     Service = 5,
     MiviBex = 6,
 }
+#endif
 public enum CESEnum_AttchFldType : int {
     None = 0,
     ComputeFld = 1,
@@ -82,6 +80,7 @@ public enum CESEnum_AutoTaskType : int {
     InitData = 12,
     RepairData = 13,
     BackupLog = 14,
+    SysLog = 1,
 }
 public enum CESEnum_BGImgLayout : int {
     Tile = 1,
@@ -137,6 +136,8 @@ public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_ENUM = 6,
     CAXDD_DATATYPE_REF = 7,
     CAXDD_DATATYPE_REFINT = 8,
+    CAXDD_DATATYPE_CHAR = CAXDD_DATATYPE_STRING,
+    CAXDD_DATATYPE_VARCHAR = CAXDD_DATATYPE_STRING,
 }
 public enum CESEnum_CasePicUseFor : int {
     caseForm = 0,
@@ -164,6 +165,7 @@ public enum CESEnum_CodeType : int {
     kEan13 = 7,
     kCode39Ex = 8,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
 /// opBetween, opNotNull, opNull and opIn take a different number of operands than the plain
 /// comparisons. Code that builds conditions from this enum has to treat them separately.
@@ -183,6 +185,7 @@ public enum CESEnum_CompOp : int {
     opCount = 12,
     opIn = 13,
 }
+#endif
 public enum CESEnum_CrossTabMark : int {
     Data = 0,
     Row = 1,
@@ -191,7 +194,9 @@ public enum CESEnum_CrossTabMark : int {
 public enum CESEnum_CrossTabShowType : int {
     ByDataCount = 0,
     ByRowCol = 1,
+    ByCol = ByRowCol,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
 /// Each value is the first code of one error range. ErrDBUtility and ErrDept both start at 1000,
 /// and ErrNothing is 0, so a code alone cannot identify its range where starts are shared. The
@@ -224,6 +229,7 @@ public enum CESEnum_CustomErrStart : int {
     ErrStdFormControl = 86100,
     ErrNothing = 0,
 }
+#endif
 public enum CESEnum_DBTransType : int {
     NotUseTrans = 0,
     LocalTrans = 1,
@@ -316,6 +322,13 @@ public enum CESEnum_ErrType : int {
     DingInterface = 7,
     FeiShuInterface = 8,
     Undefined = -1,
+    // Other spellings the callers use.
+    Normal = Customed,
+    Standard = Customed,
+    errOther = Customed,
+    ParameterError = ProgramErr,
+    DataErr = DBErr,
+    DBUKError = DBErr,
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.
@@ -380,6 +393,7 @@ public enum CESEnum_FontTimeType : int {
     Format7 = 7,
     Format8 = 8,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_IMesop : int {
     esopNone = 0,
     esopLogin = 1,
@@ -396,6 +410,7 @@ public enum CESEnum_IMesop : int {
     esopImMsg = 12,
     esopFw = 13,
 }
+#endif
 public enum CESEnum_IMmsgOp : int {
     todo = 1,
     autoCmd = 2,
@@ -449,6 +464,7 @@ public enum CESEnum_ImQSendState : int {
     succ = 1,
     err = 2,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_ImQSourceType : int {
     /// <summary>
     /// none is -1, so a default-initialised field reads as autoCmd (0), not none. There is no 9, so
@@ -479,6 +495,7 @@ public enum CESEnum_ImQSourceType : int {
     smartRmd = 22,
     taskExecErr = 23,
 }
+#endif
 public enum CESEnum_ImQTarget : int {
     client = 0,
     app = 1,
@@ -542,6 +559,7 @@ public enum CESEnum_LogType : int {
     ErrorOccur = 2,
     Backup = 3,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
 /// kLoginNoError is 0, so any non-zero result is a failed or pending login. Some results, such as
 /// kLoginNeedFp or kloginNeedVerCode, ask for another step rather than rejecting the login.
@@ -573,6 +591,8 @@ public enum CESEnum_LoginErrResult : int {
     kloginEmailVerCodeErr = 23,
     kloginEmailVerCodeExpireTime = 24,
 }
+#endif
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_LoginType : int {
     /// <summary>
     /// logUnknow is -1, so 0, the default value, already means logPC.
@@ -591,6 +611,7 @@ public enum CESEnum_LoginType : int {
     logWpsJsCln = 10,
     logFs = 11,
 }
+#endif
 public enum CESEnum_MbFirstPage : int {
     Work = 0,
     Todo = 1,
@@ -647,6 +668,7 @@ public enum CESEnum_PromptPrint : int {
     SaveNoPrint = 0,
     SaveExcelPrint = 1,
     SaveDefPrint = 2,
+    noneAutoPrint = SaveNoPrint,
 }
 public enum CESEnum_ProtectType : int {
     noProtect = 0,
@@ -691,6 +713,7 @@ public enum CESEnum_ShowDoneWi : int {
 }
 public enum CESEnum_SmState : int {
     smAll = 0,
+    none = 0,
     smwait = 1,
     smSucc = 2,
     smFail = 3,
@@ -707,6 +730,7 @@ public enum CESEnum_SmsSenderType : int {
     isSmsModem = 0,
     isSmsHttpPlatform = 1,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
 /// The tens digit groups the kinds: 1x number, 2x text, 3x date or time, 6x picture, 7x file. The
 /// groups loosely follow CESEnum_BaseType (num 1, string 2, date 3, pic 6), but the file group, 7x,
@@ -731,6 +755,7 @@ public enum CESEnum_SpecialBaseType : int {
     @file = 70,
     files = 71,
 }
+#endif
 public enum CESEnum_StartType : int {
     stToRec = 0,
     stToMap = 1,
@@ -739,12 +764,15 @@ public enum CESEnum_StartType : int {
 public enum CESEnum_StatisticPos : int {
     BelowTable = 0,
     AboveTable = 1,
+    Leading = AboveTable,
 }
 public enum CESEnum_StatisticType : int {
     All = 0,
     Sum = 1,
     Average = 2,
+    Statistic = All,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_StdFldOp : int {
     sfUnknown = 0,
     sfDropdown = 1,
@@ -762,6 +790,7 @@ public enum CESEnum_StdFldOp : int {
     sfFormControl = 11,
     sfFormControlOrder = 12,
 }
+#endif
 public enum CESEnum_StdFormControlType : int {
     Checkbox = 0,
     Radiobox = 1,
@@ -770,6 +799,7 @@ public enum CESEnum_StdListQryType : int {
     Like = 0,
     Equal = 1,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_StdType : int {
     unknown = 0,
     stdSysvar = 1,
@@ -790,10 +820,12 @@ public enum CESEnum_StdType : int {
     stdOCR = 11,
     stdFormControl = 12,
 }
+#endif
 public enum CESEnum_SyncDirection : int {
     All = 0,
     Main2Sub = 1,
     Sub2Main = 2,
+    Both = All,
 }
 public enum CESEnum_SyncQueueOp : int {
     Add = 0,
@@ -986,6 +1018,7 @@ public enum CESEnum_TimeFmt : int {
     pureTime = 2,
     DateTime = 3,
 }
+#if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_TimeUnit : int {
     tuNone = 0,
     tuSecond = 1,
@@ -998,6 +1031,7 @@ public enum CESEnum_TimeUnit : int {
     tuQuarter = 8,
     tuCustom = 9,
 }
+#endif
 public enum CESEnum_TmpActJumpType : int {
     ToCell = 0,
     ToField = 1,
@@ -1017,6 +1051,7 @@ public enum CESEnum_TmpActType : int {
     Save = 4,
     Print = 5,
     OpGrp = 6,
+    Jump = 7,
 }
 public enum CESEnum_TmpReadScope : int {
     All = 0,

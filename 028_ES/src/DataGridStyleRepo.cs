@@ -1,8 +1,5 @@
 using System;
 using CLDBCommon;
-using ES.Framework;
-using ES.FrameWork.Log;
-using NAR;
 
 public class  DataGridStyleRepo:BOSet
 {
@@ -318,7 +315,7 @@ public class  DataGridStyleRepo:BOSet
                 ThrowError(MainTable.ErrInfo);
 
             //清除变化
-            style.ClearChgFlag();
+            style.__n280381b4c8703632d91e387f();
 
             return CommitTrans(ref TransactionSign);
         }
@@ -498,7 +495,7 @@ public class ESOuterLink : BOItem
     /// </summary>
     public string Path { set { this.Path_ = value; } get { return this.Path_; }}
 
-    internal override void ClearChgFlag()
+    internal override void __n280381b4c8703632d91e387f()
     {
 
     }

@@ -1,5 +1,4 @@
 using CLDBCommon;
-using Interop.CoESDBWrapperLib_x64;
 using System;
 using System.Collections.Generic;
 

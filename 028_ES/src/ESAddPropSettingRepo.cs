@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using CLDBCommon;
-using CLSqlDbExec;
 
 /// <summary>
 /// Definitions of extra attributes live in ES_DataField. Each has a one-to-one settings row in a

@@ -2,7 +2,6 @@ using System;
 
 using CLDBCommon;
 using ESBasic;
-using LjTHBjcFDNqTGerLKalF;
 
 /// <summary>
 /// Settings row for one AI language model endpoint. Entries with a non-empty builtin_id are treated

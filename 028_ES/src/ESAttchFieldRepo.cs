@@ -20,7 +20,7 @@ public class ESAttchFieldRepo : BOSet
     protected CESExpresstion m_oExp;//供全局使用
     public ESType_RuleRelation Rela = new ESType_RuleRelation();//供全局使用
 
-    private ESRefsMgr RefsMgr = new ESRefsMgr();
+    private ESDataRef RefsMgr = new ESDataRef();
 
     public ESAttchFieldRepo()
     {
@@ -431,7 +431,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             RefsMgr.JoinTrans(this);
             // The column's recorded dependencies are replaced with those just collected in Rela.
             // This must run after _mkSpecWithExpr.
-            if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInAttchFld, x.Id.ToString(), Rela.RelaRtts, Rela.RelaRtfs, Rela.RelaDataTables, Rela.RelaDataFields))
+            if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInAttchFld, x.Id.ToString(), Rela.RelaRtts, Rela.RelaRtfs, Rela.RelaDataTables, Rela.RelaDataFields))
             {
                 ThrowError(RefsMgr.ErrInfo);
             }
@@ -480,7 +480,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             {
                 ThrowError(ErrInfo);
             }
-            if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInAttchFld, fldId.ToString()))
+            if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInAttchFld, fldId.ToString()))
             {
                 ThrowError(RefsMgr.ErrInfo);
             }
@@ -575,7 +575,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
                 }
                 foreach (string delId in delIds.Split(','))
                 {
-                    if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInAttchFld, delId))
+                    if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInAttchFld, delId))
                     {
                         ThrowError(RefsMgr.ErrInfo);
                     }
@@ -605,7 +605,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
                     Rela.Clear();
                     _mkSpecWithExpr(forUpdate[i]);
                     _updFldToDB(forUpdate[i], i);
-                    if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInAttchFld, forUpdate[i].Id.ToString(), Rela.RelaRtts, Rela.RelaRtfs, Rela.RelaDataTables, Rela.RelaDataFields))
+                    if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInAttchFld, forUpdate[i].Id.ToString(), Rela.RelaRtts, Rela.RelaRtfs, Rela.RelaDataTables, Rela.RelaDataFields))
                     {
                         ThrowError(RefsMgr.ErrInfo);
                     }
@@ -632,7 +632,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
                     Rela.Clear();
                     _mkSpecWithExpr(forAdd[i]);
                     _updFldToDB(forAdd[i], i);
-                    if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInAttchFld, forAdd[i].Id.ToString(), Rela.RelaRtts, Rela.RelaRtfs, Rela.RelaDataTables, Rela.RelaDataFields))
+                    if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInAttchFld, forAdd[i].Id.ToString(), Rela.RelaRtts, Rela.RelaRtfs, Rela.RelaDataTables, Rela.RelaDataFields))
                     {
                         ThrowError(RefsMgr.ErrInfo);
                     }
@@ -669,7 +669,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             ESType_RuleRelation rrela = new ESType_RuleRelation();
             x.OpCondSpecLinkRt = x.FldLinks.FormatTRtLinkInfo(m_oConnState, x.RtId, x.Id, ref rrela);
             RefsMgr.JoinTrans(m_oDba);
-            if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), rrela.RelaRtts, rrela.RelaRtfs, rrela.RelaDataTables, rrela.RelaDataFields))
+            if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), rrela.RelaRtts, rrela.RelaRtfs, rrela.RelaDataTables, rrela.RelaDataFields))
             {
                 ThrowError(RefsMgr.ErrInfo);
             }
@@ -688,7 +688,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
                     // main row.
                     Pubfunc.f_appItemToList(GetOne(int.Parse(shortField)).RttId.ToString(), ref fldTypes);
                 }
-                if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInRtLink, x.Id.ToString(), fldTypes, linkShortFields))
+                if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInRtLink, x.Id.ToString(), fldTypes, linkShortFields))
                 {
                     ThrowError(RefsMgr.ErrInfo);
                 }
@@ -738,7 +738,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             subTab.Delete(true);
 
             RefsMgr.JoinTrans(m_oDba);
-            if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInOpCondRtLink, f.Id.ToString()))
+            if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, f.Id.ToString()))
             {
                 ThrowError(RefsMgr.ErrInfo);
             }
@@ -842,7 +842,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             for (int i = 0; i < MainTable.RecordNum; i++)
             {
                 int id = MainTable.GetFldValue<int>("Id", i);
-                if (!RefsMgr.DoUpdRefs(Enum_DataRef_RefType.eRefInAttchFld, id.ToString()))
+                if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInAttchFld, id.ToString()))
                 {
                     ThrowError(RefsMgr.ErrInfo);
                 }

@@ -4,7 +4,7 @@ using System.Xml;
 /// <summary>
 /// Typed list of dashboards built on the shared business-object list.
 /// </summary>
-public class ESBIDashBoards : ESBase.Pub.BOList<ESBIDashBoard>
+public class ESBIDashBoards : BOList<ESBIDashBoard>
 {
     public ESBIDashBoards()
         : base()
@@ -16,7 +16,7 @@ public class ESBIDashBoards : ESBase.Pub.BOList<ESBIDashBoard>
 /// One dashboard with its theme, components and the tables they use; ToXml writes the whole tree
 /// and, through the theme, copies image files.
 /// </summary>
-public class ESBIDashBoard : ESBase.Pub.cBO
+public class ESBIDashBoard : cBO
 {
     #region 私有变量
     string boardName;

@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Xml;
-using CommonBasic;
 
 /// <summary>
 /// 绩效分析-下钻明细 

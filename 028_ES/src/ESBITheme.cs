@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Xml;
-using ESBase.Pub;
 
 /// <summary>
 /// Theme settings for a dashboard; ToXml both serializes the settings and copies the referenced

@@ -5,8 +5,6 @@ using CLDBCommon;
 
 using System.IO;
 using ClESNfs;
-using ESLog;
-using ESNfs;
 
 public class ESBackUpRepo:BOSet
     {
@@ -156,7 +154,7 @@ public class ESBackUpRepo:BOSet
         string[] appIds;
         DateTime sysNowTime = DateTime.MinValue;
         DateTime sysNowDateTime = DateTime.MinValue;
-        this.DBHelper.GetSysDate(this.m_oDba, ref sysNowTime, ref sysNowDateTime);
+        DBHelper.GetSysDate(this.m_oDba, ref sysNowTime, ref sysNowDateTime);
         string version = "";
         version = Reg.GetRegKeyValue(Reg.HKEY_LOCAL_MACHINE, @"Software\Cynoren\ES2016", "version");
         string dbToolPath = this.sysSettingRepo.GetDBManageTool();

@@ -57,7 +57,7 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
         ESCaxWriterClass bo = new ESCaxWriterClass();
         bo.ExistsInDB = true;
         bo.ClassId = MainTable.GetFldValue<int>("ClassId", rowNo);
-        bo.hkl = bo.ClassId;
+        bo.ClassId_0 = bo.ClassId;
         bo.ClassName = MainTable.GetFldValue<string>("ClassName", rowNo);
         bo.SuperId = MainTable.GetFldValue<int>("SuperId", rowNo);
         bo.SuperFullName = MainTable.GetFldValue<string>("SuperFullName", rowNo);
@@ -69,7 +69,7 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
 
     private void WriteBO(ESCaxWriterClass bo, int rowNo = 0)
     {
-        MainTable.SetFldValue("ClassId", bo.ClassId, bo.hkl, rowNo);
+        MainTable.SetFldValue("ClassId", bo.ClassId, bo.ClassId_0, rowNo);
         MainTable.SetFldValue("ClassName", bo.ClassName, rowNo);
         MainTable.SetFldValue("ClassFullName", bo.ClassFullName, rowNo);
         MainTable.SetFldValue("SuperId", bo.SuperId, rowNo);

@@ -1,17 +1,4 @@
-using BarcodeLib;
 using CLDBCommon;
-using CLDBCommon.Authen;
-using CLDBCommon.BLL;
-using CLDBCommon.BO;
-using CLESRule;
-using CLESRule.tspgrp;
-using CLLog;
-using ESCore3.Client;
-using ESCore3.Client.GridDropDown;
-using ESCore3.Client.HtmlWeblink;
-using ESCore3.DataBll.BLL;
-using ESCore3.DataBll.DAL;
-using ESCore3.DataBll.Model;
 using Microsoft.VisualBasic.CompilerServices;
 using Newtonsoft.Json;
 using System;

@@ -17,8 +17,8 @@ public class ESCustomOrdRepo : BOSet
     {
         SetMainTable("ES_CustomOrd", "");
         AddFldInMain("UserId", ESDataTypes.Int);
-        AddFldInMain("RtId", ESDataTypes.NVarChar, gDataLen: 20);
-        AddFldInMain("RcId", ESDataTypes.NVarChar, gDataLen: 20);
+        AddFldInMain("RtId", ESDataTypes.NVarChar, strLen: 20);
+        AddFldInMain("RcId", ESDataTypes.NVarChar, strLen: 20);
         AddFldInMain("Ord", ESDataTypes.Int);
     }
 

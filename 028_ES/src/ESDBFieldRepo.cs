@@ -16,25 +16,25 @@ public class ESDBFieldRepo : BOSet
 	protected override void Init_()
 	{
 	    SetMainTable("ES_DataField", "ES_v_DataField");
-	    AddFldInMain("FldId", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), bIsPk: true);
-        AddFldInMain("DataType", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 100);
+	    AddFldInMain("FldId", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), isPk: true);
+        AddFldInMain("DataType", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 100);
         AddFldInMain("DtId", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-        AddFldInMain("FldName", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 100);
+        AddFldInMain("FldName", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 100);
         AddFldInMain("FldNo", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         AddFldInMain("BaseType", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-        AddFldInMain("InnerType", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 20);
+        AddFldInMain("InnerType", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 20);
         AddFldInMain("IsIdentity", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         AddFldInMain("NotNull", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-        AddFldInMain("RealName", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 200);
+        AddFldInMain("RealName", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 200);
         AddFldInMain("IfPk", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-        AddFldInMain("PicType", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 8);
+        AddFldInMain("PicType", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 8);
         AddFldInMain("L", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-        AddFldInMain("Expr", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 1000);
+        AddFldInMain("Expr", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 1000);
         AddFldInMain("IsVirtual", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         AddFldInMain("DataEncrypt", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         AddFldInMain("DataDecrypt", ESDataTypes.DbInt, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         AddFldInMain("UpdTime", ESDataTypes.DbDateTime, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-        AddFldInMain("DataFormat", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), sSaveLen: 4000);
+        AddFldInMain("DataFormat", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 4000);
         //临时使用的字段，不映射到数据存储中
         AddFldInMain("FldRealName", ESDataTypes.DbNVarChar, sNoSave: true);
         AddFldInMain("IsPk", ESDataTypes.DbInt, sNoSave: true);
@@ -44,44 +44,44 @@ public class ESDBFieldRepo : BOSet
 	    MainTable.AddAk("DtId,FldName");
 		#region ES_IdxFld 1-n 
 	    AddSubTable("ES_IdxFld", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_IdxFld", "IdxId", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_IdxFld", "FldId", ESDataTypes.DbInt, bIsPk: true);
+	    AddFldInSub("ES_IdxFld", "IdxId", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_IdxFld", "FldId", ESDataTypes.DbInt, isPk: true);
 	    // Deleting a field cascades to its index entries and its word standard. The restrict links
 	    // below block the delete while views, rules, fill rules or standards still use the field.
 	    AddFk("ES_IdxFld", "FldId", "FldId", Enum_DelAction.cascade, Enum_DelAction.none);
 		#endregion
 		#region ES_v_DataFieldRef 1-n 
 	    AddSubTable("ES_v_DataFieldRef", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_v_DataFieldRef", "ObjId", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_v_DataFieldRef", "RefType", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_v_DataFieldRef", "RefId", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_v_DataFieldRef", "RefName", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_v_DataFieldRef", "RtId", ESDataTypes.DbNVarChar, bIsPk: true);
-	    AddFldInSub("ES_v_DataFieldRef", "RtName", ESDataTypes.DbNVarChar, bIsPk: true);
+	    AddFldInSub("ES_v_DataFieldRef", "ObjId", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_v_DataFieldRef", "RefType", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_v_DataFieldRef", "RefId", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_v_DataFieldRef", "RefName", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_v_DataFieldRef", "RtId", ESDataTypes.DbNVarChar, isPk: true);
+	    AddFldInSub("ES_v_DataFieldRef", "RtName", ESDataTypes.DbNVarChar, isPk: true);
 	    AddFk("ES_v_DataFieldRef", "FldId", "ObjId", Enum_DelAction.restrict, Enum_DelAction.none);
 		#endregion
 		#region ES_RuleRel_DtFld 1-n 
 	    AddSubTable("ES_RuleRel_DtFld", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_RuleRel_DtFld", "RuleId", ESDataTypes.DbNVarChar, iSaveLen: 20, bIsPk: true);
-	    AddFldInSub("ES_RuleRel_DtFld", "FldId", ESDataTypes.DbInt, bIsPk: true);
+	    AddFldInSub("ES_RuleRel_DtFld", "RuleId", ESDataTypes.DbNVarChar, strLen: 20, bIsPk: true);
+	    AddFldInSub("ES_RuleRel_DtFld", "FldId", ESDataTypes.DbInt, isPk: true);
 	    AddFk("ES_RuleRel_DtFld", "FldId", "FldId", Enum_DelAction.restrict, Enum_DelAction.none);
 		#endregion
 		#region ES_URuleFill 1-n 
 	    AddSubTable("ES_URuleFill", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_URuleFill", "RuleId", ESDataTypes.DbNVarChar, iSaveLen: 20, bIsPk: true);
-	    AddFldInSub("ES_URuleFill", "FldIdDest", ESDataTypes.DbInt, bIsPk: true);
+	    AddFldInSub("ES_URuleFill", "RuleId", ESDataTypes.DbNVarChar, strLen: 20, bIsPk: true);
+	    AddFldInSub("ES_URuleFill", "FldIdDest", ESDataTypes.DbInt, isPk: true);
 	    AddFk("ES_URuleFill", "FldId", "FldIdDest", Enum_DelAction.restrict, Enum_DelAction.none);
 		#endregion
 		#region ES_StdFld 1-n 
 	    AddSubTable("ES_StdFld", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_StdFld", "FldId", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_StdFld", "StdId", ESDataTypes.DbInt, bIsPk: true);
+	    AddFldInSub("ES_StdFld", "FldId", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_StdFld", "StdId", ESDataTypes.DbInt, isPk: true);
 	    AddFk("ES_StdFld", "FldId", "FldId", Enum_DelAction.restrict, Enum_DelAction.none);
 		#endregion
 		#region ES_WordStd 1-1
 	    AddSubTable("ES_WordStd", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2One);
-	    AddFldInSub("ES_WordStd", "FldId", ESDataTypes.DbInt, bIsPk: true);
-	    AddFldInSub("ES_WordStd", "StdId", ESDataTypes.DbInt, bIsPk: true);
+	    AddFldInSub("ES_WordStd", "FldId", ESDataTypes.DbInt, isPk: true);
+	    AddFldInSub("ES_WordStd", "StdId", ESDataTypes.DbInt, isPk: true);
 	    AddFk("ES_WordStd", "FldId", "FldId", Enum_DelAction.cascade, Enum_DelAction.none);
 		#endregion
 	}
@@ -223,7 +223,7 @@ public class ESDBFieldRepo : BOSet
             // Name_0 and IsVirtual_0 are kept. They are accepted only when this call owns the
             // transaction.
             if (!this.m_bInTransTriggerByOther) {
-                x.AcceptChanges();
+                x.__n280381b4c8703632d91e387f();
             }
             return true;
         }

@@ -390,7 +390,7 @@ public class ESDBTableRepo : cPurDtRepo
             bOk = this.CommitTrans(ref bStated);
             if (bOk)
             {
-                x.AcceptChanges();
+                x.__n280381b4c8703632d91e387f();
             }
             return bOk;
         }

@@ -91,7 +91,7 @@ public class ESDBFieldWord : BOItem
         internal set { isIdentity_0 = value; }
     }
 
-    internal override void RefreshDesigner_0_()
+    internal override void __n280381b4c8703632d91e387f()
     {
         // Records the current values as the saved baseline and sets ExistsInDB, so the next Save
         // updates instead of inserting.
@@ -330,7 +330,7 @@ public class ESDBFieldWordRepo : BOSet
             }
             // The baseline is refreshed only after a successful commit, so a failed save leaves
             // Id_0, Name_0 and InnerType_0 at their last stored values.
-            x.RefreshDesigner_0_();
+            x.__n280381b4c8703632d91e387f();
 
             return true;
         }
@@ -530,7 +530,7 @@ public class ESDBTableWord : BOItem
         set { acl = value; }
     }
 
-    internal override void RefreshDesigner_0_()
+    internal override void __n280381b4c8703632d91e387f()
     {
         this.ExistsInDB = true;
         Id_0 = Id;

@@ -1,5 +1,4 @@
 using CLDBCommon;
-using ESBaseHP;
 using System;
 
 /// <summary>

@@ -1,6 +1,5 @@
 using System;
 using CLDBCommon;
-using CLRule;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
@@ -586,7 +585,7 @@ internal class DataRefItem
 	/// <summary>
 	/// A new item refers to an eObjIsDT object unless the caller sets ObjType.
 	/// </summary>
-	public Enum_DataRef_ObjType ObjType = Enum_DataRef_ObjType.eObjIsDT;
+	public CommonLib.Enum_DataRef_ObjType ObjType = CommonLib.Enum_DataRef_ObjType.eObjIsDT;
 	public string ObjName = "";
 	public string TabName = "";
 	public string FldName = "";

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 public class ESDelTaskRepo : ESAutoTaskRepo
 {
-	private cx dataRefRepo = new cx();
+	private ESDataRef dataRefRepo = new ESDataRef();
 
 	/// <summary>
 	/// Each connect or join also joins dataRefRepo to the same accessor, so reference writes commit
@@ -162,7 +162,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 			}
 			// dataRefRepo is rejoined here because BeginTrans may have changed the accessor.
 			dataRefRepo.JoinTrans(m_oDba);
-			dataRefRepo.cew(Enum_DataRef_RefType.eRefInDelTask, "", "", "", "", "", id.ToString());
+			dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInDelTask, "", "", "", "", "", id.ToString());
 			LogAction(41002, GetErrMsg(41003, id.ToString()), CESEnum_AppNo.AdminConsole, CESEnum_LogType.UserOperation);
 			return CommitTrans(ref inTrans);
 		}
@@ -304,7 +304,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 				if (cESType_DelStep.HasCond && dictionary.ContainsKey(cESType_DelStep.RtId))
 				{
 					value = dictionary[cESType_DelStep.RtId];
-					if (!dataRefRepo.cew(Enum_DataRef_RefType.eRefInDelTask, cESType_DelStep.RtId, value.RelaRtts, value.RelaRtfs, value.RelaDataTables, value.RelaDataFields, x.Id.ToString()))
+					if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInDelTask, cESType_DelStep.RtId, value.RelaRtts, value.RelaRtfs, value.RelaDataTables, value.RelaDataFields, x.Id.ToString()))
 					{
 						ThrowError(dataRefRepo.ErrInfo);
 					}

@@ -1,7 +1,6 @@
 using System.Collections;
 using System.Collections.Generic;
 using CLDBCommon;
-using CLSqlDbExec;
 
 /// <summary>
 /// Holds one department's extra attribute values, keyed by DeptId.

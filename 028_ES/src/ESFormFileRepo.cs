@@ -1,6 +1,5 @@
 using System;
 using CLDBCommon;
-using CLDBService;
 using System.Data.SqlClient;
 using System.IO;
 

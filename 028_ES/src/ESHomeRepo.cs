@@ -1,15 +1,6 @@
 using System;
 using Microsoft.VisualBasic;
 using CLDBCommon;
-using CESEnum;
-using ESBarcode;
-using CESEnum_UserContentType = CESEnum.CESEnum_UserContentType;
-using CESEnum_MenuStyle = CESEnum.CESEnum_MenuStyle;
-using CESEnum_MbFirstPage = CESEnum.CESEnum_MbFirstPage;
-using CESEnum_ShowDoneWi = CESEnum.CESEnum_ShowDoneWi;
-using CESEnum_TimeUnit = CESEnum.CESEnum_TimeUnit;
-using CESEnum_FiscalMonthInYear = CESEnum.CESEnum_FiscalMonthInYear;
-using CESEnum_SyncRole = CESEnum.CESEnum_SyncRole;
 
 /// <summary>
 /// Repository for the single row of system-wide home settings in ES_HomeInfo. The DirectSql switch

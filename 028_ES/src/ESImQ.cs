@@ -32,66 +32,66 @@ public class ESImQ : BOSet
         string sourceTypeSelList = "case SourceType";
         // Each label sits inside single quotes in SQL text, so it goes through gqw first. A code
         // with no "when" branch shows as an empty string.
-        sourceTypeSelList += " when 0 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63010, "")) + "'";
-        sourceTypeSelList += " when 1 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63011, "")) + "'";
-        sourceTypeSelList += " when 2 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63012, "")) + "'";
-        sourceTypeSelList += " when 3 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63013, "")) + "'";
-        sourceTypeSelList += " when 4 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63014, "")) + "'";
-        sourceTypeSelList += " when 20 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63016, "")) + "'";
-        sourceTypeSelList += " when 21 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63017, "")) + "'";
-        sourceTypeSelList += " when 22 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63018, "")) + "'";
-        sourceTypeSelList += " when 23 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(53173, "")) + "'"; //公告
+        sourceTypeSelList += " when 0 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63010, "")) + "'";
+        sourceTypeSelList += " when 1 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63011, "")) + "'";
+        sourceTypeSelList += " when 2 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63012, "")) + "'";
+        sourceTypeSelList += " when 3 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63013, "")) + "'";
+        sourceTypeSelList += " when 4 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63014, "")) + "'";
+        sourceTypeSelList += " when 20 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63016, "")) + "'";
+        sourceTypeSelList += " when 21 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63017, "")) + "'";
+        sourceTypeSelList += " when 22 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63018, "")) + "'";
+        sourceTypeSelList += " when 23 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(53173, "")) + "'"; //公告
         sourceTypeSelList += " else '' end";
 
         // Only Target 0 and 1 have labels; any other value shows as an empty string.
-        string targetSelList = "case Target when 0 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63008, "")) + "'";
-        targetSelList += " when 1 then '" + SqlHelper.gqw(ResourceExternal.LoadResString(63009, "")) + "'";
+        string targetSelList = "case Target when 0 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63008, "")) + "'";
+        targetSelList += " when 1 then '" + SqlHelper._insteadQuotes(ResourceExternal.LoadResString(63009, "")) + "'";
         targetSelList += " else '' end";
 
         SetMainTable("ES_ImQ", "ES_v_ImQ", "", "", "", "ESSystem");
 
-        AddFldInMain("CreTime", CLDBConst.gcsFT_DATETIME, GetDisplayName(Enum_DispName.ES_ImQ_CreTime), "", 0, false,
+        AddFldInMain("CreTime", ESDataTypes.DateTime, GetDisplayName(Enum_DispName.ES_ImQ_CreTime), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("UserId", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInMain("UserId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("TaskId", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInMain("TaskId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("AppId", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInMain("AppId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("ImBody", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_ImQ_ImBody), "", 0, false,
+        AddFldInMain("ImBody", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_ImQ_ImBody), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
 
         // These names and lengths are shared with the archive fields below, so the same column has
         // the same size in both tables.
         const string userName = "UserName";
         const int userNameLength = 300;
-        AddFldInMain(userName, CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_ImQ_UserName), "", userNameLength, false,
+        AddFldInMain(userName, ESDataTypes.String, GetDisplayName(Enum_DispName.ES_ImQ_UserName), "", userNameLength, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
         const string userLogin = "UserLogin";
         const int userLoginLength = 50;
-        AddFldInMain(userLogin, CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", userLoginLength, false,
+        AddFldInMain(userLogin, ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", userLoginLength, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("SendTime", CLDBConst.gcsFT_DATETIME, GetDisplayName(Enum_DispName.ES_ImQ_SendTime), "", 0, false,
+        AddFldInMain("SendTime", ESDataTypes.DateTime, GetDisplayName(Enum_DispName.ES_ImQ_SendTime), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("SourceType", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_ImQ_SourceType), "", 0, false,
+        AddFldInMain("SourceType", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_ImQ_SourceType), "", 0, false,
             CESEnum_SysId.none, false, sourceTypeSelList, "", 0, false, true, "", false, false, false);
-        AddFldInMain("SourceId", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInMain("SourceId", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("State", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInMain("State", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-        AddFldInMain("ErrDesc", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_ImQ_ErrDesc), "", 0, false,
+        AddFldInMain("ErrDesc", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_ImQ_ErrDesc), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
 
-        AddFldInMain("Target", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_ImQ_Target), "", 0, false,
+        AddFldInMain("Target", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_ImQ_Target), "", 0, false,
             CESEnum_SysId.none, false, targetSelList, "", 0, false, true, "", false, false, false);
 
-        AddFldInMain("FromDisp", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 300, false,
+        AddFldInMain("FromDisp", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 300, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
 
-        AddFldInMain("ImId", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInMain("ImId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", "", 0, false, true, "", false, true, false);
 
-        AddFldInMain("AppName", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_ImQ_AppName), "", 200, false,
+        AddFldInMain("AppName", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_ImQ_AppName), "", 200, false,
             CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
 
         // The archive repeats the queue's field names, so GetAll, ClearIm, Delete and SaveIm2Txt
@@ -99,44 +99,44 @@ public class ESImQ : BOSet
         AddSubTable("ES_ImQ_bak", "ES_v_ImQ_bak", "", "", false, Enum_SaveAction.none,
             Enum_RelaType.One2Many, "ESSystem", "");
 
-        AddFldInSub("ES_ImQ_bak", "CreTime", CLDBConst.gcsFT_DATETIME,
+        AddFldInSub("ES_ImQ_bak", "CreTime", ESDataTypes.DateTime,
             GetDisplayName(Enum_DispName.ES_ImQ_CreTime), "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", "UserId", CLDBConst.gcsFT_INTEGER,
+        AddFldInSub("ES_ImQ_bak", "UserId", ESDataTypes.Int,
             GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "TaskId", CLDBConst.gcsFT_INTEGER,
+        AddFldInSub("ES_ImQ_bak", "TaskId", ESDataTypes.Int,
             GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "AppId", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "AppId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "ImBody", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_ImQ_ImBody), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "ImBody", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_ImQ_ImBody), "", 0, false,
             CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", userName, CLDBConst.gcsFT_STRING,
+        AddFldInSub("ES_ImQ_bak", userName, ESDataTypes.String,
             GetDisplayName(Enum_DispName.ES_ImQ_UserName), "", userNameLength, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", userLogin, CLDBConst.gcsFT_STRING,
+        AddFldInSub("ES_ImQ_bak", userLogin, ESDataTypes.String,
             GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", userLoginLength, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", "SendTime", CLDBConst.gcsFT_DATETIME,
+        AddFldInSub("ES_ImQ_bak", "SendTime", ESDataTypes.DateTime,
             GetDisplayName(Enum_DispName.ES_ImQ_SendTime), "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", "SourceType", CLDBConst.gcsFT_INTEGER,
+        AddFldInSub("ES_ImQ_bak", "SourceType", ESDataTypes.Int,
             GetDisplayName(Enum_DispName.ES_ImQ_SourceType), "", 0, false, CESEnum_SysId.none, false, sourceTypeSelList, true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", "SourceId", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "SourceId", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", "State", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "State", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", true, "", false, false, false, false);
-        AddFldInSub("ES_ImQ_bak", "ErrDesc", CLDBConst.gcsFT_STRING, GetDisplayName(Enum_DispName.ES_ImQ_ErrDesc), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "ErrDesc", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_ImQ_ErrDesc), "", 0, false,
             CESEnum_SysId.none, false, "", true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "Target", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_ImQ_Target), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "Target", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_ImQ_Target), "", 0, false,
             CESEnum_SysId.none, false, targetSelList, true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "FromDisp", CLDBConst.gcsFT_STRING,
+        AddFldInSub("ES_ImQ_bak", "FromDisp", ESDataTypes.String,
             GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 300, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "AppName", CLDBConst.gcsFT_STRING,
+        AddFldInSub("ES_ImQ_bak", "AppName", ESDataTypes.String,
             GetDisplayName(Enum_DispName.ES_ImQ_AppName), "", 200, false, CESEnum_SysId.none, true, "", true, "", false, false, false, false);
 
-        AddFldInSub("ES_ImQ_bak", "ImId", CLDBConst.gcsFT_INTEGER, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
+        AddFldInSub("ES_ImQ_bak", "ImId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false,
             CESEnum_SysId.none, false, "", true, "", false, false, true, false);
     }
 
@@ -409,11 +409,11 @@ public class ESImQ : BOSet
                 {
                     // Only string and date-time fields get a cell. Fields of any other type add
                     // nothing to the row, and every cell ends with a tab.
-                    if (rs.get_fieldType(j) == CLDBConst.gcsFT_STRING)
+                    if (rs.get_fieldType(j) == ESDataTypes.String)
                     {
                         oBuilder.Append(rs.get_fieldsText(j, "") + "\t");
                     }
-                    else if (rs.get_fieldType(j) == CLDBConst.gcsFT_DATETIME)
+                    else if (rs.get_fieldType(j) == ESDataTypes.DateTime)
                     {
                         oBuilder.Append(rs.get_fields(j) + "\t");
                     }
@@ -435,11 +435,11 @@ public class ESImQ : BOSet
                 oBuilder.Length = 0;
                 for (int j = 0; j < rs.fieldCount; j++)
                 {
-                    if (rs.get_fieldType(j) == CLDBConst.gcsFT_STRING)
+                    if (rs.get_fieldType(j) == ESDataTypes.String)
                     {
                         oBuilder.Append(rs.get_fieldsText(j, "") + "\t");
                     }
-                    else if (rs.get_fieldType(j) == CLDBConst.gcsFT_DATETIME)
+                    else if (rs.get_fieldType(j) == ESDataTypes.DateTime)
                     {
                         oBuilder.Append(rs.get_fields(j) + "\t");
                     }
@@ -565,11 +565,11 @@ public class ESImQ : BOSet
                 sb.Length = 0;
                 for (iFld = 0; iFld < rs.fieldCount; iFld++)
                 {
-                    if (rs.get_fieldType(iFld) == CLDBConst.gcsFT_STRING)
+                    if (rs.get_fieldType(iFld) == ESDataTypes.String)
                     {
                         sb.Append(rs.get_fieldsText(iFld, "") + '\t');
                     }
-                    else if (rs.get_fieldType(iFld) == CLDBConst.gcsFT_DATETIME)
+                    else if (rs.get_fieldType(iFld) == ESDataTypes.DateTime)
                     {
                         sb.Append(rs.get_fields(iFld) + '\t');
                     }

@@ -8,7 +8,7 @@ using System.Xml;
 /// </summary>
 public class ESInitDataTaskRepo : ESAutoTaskRepo
 {
-    ESDataRefRepo _repoRef = new ESDataRefRepo();
+    ESDataRef _repoRef = new ESDataRef();
 
     public ESInitDataTaskRepo() { }
     /// <summary>
@@ -143,7 +143,7 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
             // _repoRef is re-joined just before use, so the reference rows written for this task
             // id with empty lists belong to this transaction.
             _repoRef.JoinTrans(m_oDba);
-            _repoRef.CreateRefInfo(Enum_DataRef_RefType.eRefInInitDataTask, "", "", "", "", "", id + "");
+            _repoRef.SetDataRef(Enum_DataRef_RefType.eRefInInitDataTask, "", "", "", "", "", id + "");
             LogAction(86802,
               GetErrMsg(86803, id + ""),
               CESEnum_AppNo.AdminConsole, CESEnum_LogType.UserOperation, "",
@@ -239,7 +239,7 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
             __cal__Ref(ref x,ref rela);
             // A failure here throws, so the catch below returns false with error 86809 and
             // CommitTrans is never reached.
-            if (!_repoRef.CreateRefInfo(Enum_DataRef_RefType.eRefInInitDataTask, x.RtId,
+            if (!_repoRef.SetDataRef(Enum_DataRef_RefType.eRefInInitDataTask, x.RtId,
               rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, x.Id + ""))
                 ThrowError(_repoRef.ErrInfo);
             LogAction(isInsert ? 86805 : 86806,

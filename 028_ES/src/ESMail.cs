@@ -1,6 +1,5 @@
 using System;
 using CLDBCommon;
-using CommonControl;
 
 /// <summary>
 /// Text fields start empty, not null.

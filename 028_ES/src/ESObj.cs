@@ -4,7 +4,7 @@ using CLDBCommon;
 
 
 
-public class ESBO : BOItem
+public class ESObj : BOItem
 {
     public CESEnum_objType ObjType;
     public int ClassId;
@@ -37,7 +37,7 @@ public class ESBO : BOItem
             _oldsId = value;
         }
     }
-    internal override void setId_0()
+    internal override void __n280381b4c8703632d91e387f()
     {
         ObjId_0 = ObjId;
         ExistsInDB = true;
@@ -46,7 +46,7 @@ public class ESBO : BOItem
     public string ObjNo = "";
     public int QryOnly = 0;
 
-    public ESBO()
+    public ESObj()
     {
 
     }
@@ -54,7 +54,7 @@ public class ESBO : BOItem
 }
 
 
-public class ESBOs : BOList<ESBO>
+public class ESBOs : BOList<ESObj>
 {
     public ESBOs()
     {
@@ -86,9 +86,9 @@ public class ESBORepo : BOSet
         AddFldInMain("UpdTime", ESDataTypes.esDateTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0);
     }
 
-    private ESBO getObj_(int recordIndex = 0)
+    private ESObj getObj_(int recordIndex = 0)
     {
-        ESBO obj = new ESBO();
+        ESObj obj = new ESObj();
         obj.ExistsInDB = true;
         obj.ObjId = (MainTable.GetFldValue<int>("ObjId", recordIndex, false));
         obj.ObjName = MainTable.GetFldValue<string>("ObjName", recordIndex, false);
@@ -109,7 +109,7 @@ public class ESBORepo : BOSet
         return obj;
     }
 
-    private void setObj_(ESBO obj)
+    private void setObj_(ESObj obj)
     {
         MainTable.ClearValues();
         int recordIndex = 0;
@@ -129,7 +129,7 @@ public class ESBORepo : BOSet
         MainTable.SetFldValue("UpdTime", obj.UpdTime, recordIndex, false);
     }
 
-    public ESBO GetOne(string objId)
+    public ESObj GetOne(string objId)
     {
         ClearValuesAndFilter();
         MainTable.SetFilter("ObjId", objId);
@@ -140,11 +140,11 @@ public class ESBORepo : BOSet
         {
             return null;
         }
-        ESBO obj = getObj_(0);
+        ESObj obj = getObj_(0);
         return obj;
     }
 
-    public bool Save(ref ESBO x, IDBAccessor dba = null)
+    public bool Save(ref ESObj x, IDBAccessor dba = null)
     {
         Boolean trans = false;
         try
@@ -188,13 +188,13 @@ public class ESBORepo : BOSet
             // before the caller commits.
             if (b.Value)
             {
-                x.setId_0();
+                x.__n280381b4c8703632d91e387f();
             }
 
             return b.Value;
         }
         catch (Exception x_) {
-            SetErr("Error in ESObj.Save: " + x_.Message, CESEnum_ErrType.Customed, "");
+            SetErr("Error in ESBO.Save: " + x_.Message, CESEnum_ErrType.Customed, "");
             return false;
         }
         finally { EndTrans(trans); }

@@ -51,7 +51,7 @@ public class ESQryRepo : cBORepo
     /// </summary>
     private cBO baseBo = new cBO();
     private ESAutoTaskRepo autoTaskRepo = new ESAutoTaskRepo();
-    private cx dataRefRepo = new cx();
+    private ESDataRef dataRefRepo = new ESDataRef();
     #endregion
 
     #region Constructor
@@ -787,7 +787,7 @@ public class ESQryRepo : cBORepo
                     qryFld.OpCondSpecLinkRt = qryFld.FldLinks.ckw(st, qryFld, ref ruleRela);
                     // Each linked field's references are registered under its FldId. A failure
                     // returns before the query rows are written.
-                    if (!dataRefRepo.cew(Enum_DataRef_RefType.eRefInOpCondRtLink,
+                    if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink,
                         qryFld.FldId.ToString(),
                         ruleRela.RelaRtts,
                         ruleRela.RelaRtfs,
@@ -816,7 +816,7 @@ public class ESQryRepo : cBORepo
                     else
                     {
                         qryFld.OpCondSpecLinkRt = qryFld.FldLinks.ckw(st, qryFld, ref ruleRela);
-                        if (!dataRefRepo.cew(Enum_DataRef_RefType.eRefInOpCondRtLink,
+                        if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink,
                             qryFld.FldId.ToString(),
                             ruleRela.RelaRtts,
                             ruleRela.RelaRtfs,
@@ -847,7 +847,7 @@ public class ESQryRepo : cBORepo
 
             // The query's own references are registered under x.Id, which AddQry may have just
             // assigned.
-            if (!dataRefRepo.cew(Enum_DataRef_RefType.eRefInQry,x.Id.ToString(),x.hlb.RelaRtts,
+            if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInQry,x.Id.ToString(),x.hlb.RelaRtts,
                 x.hlb.RelaRtfs,x.hlb.RelaDataTables,x.hlb.RelaDataFields,""))
             {
                 SetErr(ErrInfo);
@@ -2620,7 +2620,7 @@ public class ESQryRepo : cBORepo
             {
                 return;
             }
-            cx r = new cx();
+            ESDataRef r = new ESDataRef();
             r.JoinTrans(m_oDba);
             int fldId=0, stdId=0, dtId=0;
             BOTable subQryFldLink = SubTable("ES_QryFldLink");
@@ -2671,7 +2671,7 @@ public class ESQryRepo : cBORepo
                 // qryFld.FldLinks.
                 qryFldLinkSpec= qryFldLinksNew.ckw(m_oConnState,  qryFld, ref rr,fromQryName,toQryName);
                
-                if (!r.cew(Enum_DataRef_RefType.eRefInOpCond,
+                if (!r.SetDataRef(Enum_DataRef_RefType.eRefInOpCond,
                 fldId.ToString(),
                 rr.RelaRtts,
                 rr.RelaRtfs,

@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using com.SytaNo.ES.RuleWrapper;
-using CLDBAccess;
 
 /// <summary>
 /// One step of a repair job: the form whose case records are repaired and the operation to use.

@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using com.SytaNo.ES.RuleWrapper;
-using CLDBAccess;
 using System.Text;
 
 /// <summary>
@@ -69,7 +67,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
     /// Writes the rule-dependency records of re-save tasks. It is joined to this repo's accessor so
     /// those writes run alongside the task writes.
     /// </summary>
-    private cx dataRef = new cx();
+    private ESDataRef dataRef = new ESDataRef();
 
     #region Repo interface
 
@@ -267,7 +265,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
             this.dataRef.JoinTrans(this.m_oDba);
             // dataRef is rejoined just before use so the removal runs inside the transaction
             // opened above.
-            this.dataRef.cew(Enum_DataRef_RefType.eRefInResaveTask, "", "", "", "", "", id.ToString());
+            this.dataRef.SetDataRef(Enum_DataRef_RefType.eRefInResaveTask, "", "", "", "", "", id.ToString());
 
             // action log
             this.LogAction(86702, this.GetErrMsg(86703, id.ToString()), CESEnum_AppNo.AdminConsole, CESEnum_LogType.UserOperation);
@@ -469,7 +467,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
 
                 // Dependencies are written after the task row so they can carry x.Id. A failure
                 // throws, and the commit is skipped.
-                if (!this.dataRef.cew(Enum_DataRef_RefType.eRefInResaveTask, step.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, x.Id.ToString()))
+                if (!this.dataRef.SetDataRef(Enum_DataRef_RefType.eRefInResaveTask, step.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, x.Id.ToString()))
                 {
                     this.ThrowError(this.dataRef.ErrInfo);
                 }

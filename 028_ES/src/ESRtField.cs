@@ -531,7 +531,7 @@ public class ESRtField : BOItem
     /// this only after the field has been stored, because later change checks compare against these
     /// copies.
     /// </summary>
-    internal override void m_AcceptChanges()
+    internal override void __n280381b4c8703632d91e387f()
     {
         Id_0 = Id;
         DBField.Name_0 = Name;
@@ -677,7 +677,7 @@ public class ESRtField : BOItem
             fldLink.SetAttribute("LinkIgnoreFill", link.LinkIgnoreFill ? "1" : "0");
             fldLink.SetAttribute("opCond", link.OpCond);
             fldLink.SetAttribute("CheckAuth", link.CheckAuth ? "1" : "0");
-            fldLink.SetAttribute("LinkPara", link.m_LinkPara);
+            fldLink.SetAttribute("LinkPara", link.LinkPara);
             fldLink.SetAttribute("CloseOriCase", link.CloseOriCase ? "1" : "0");
             fldLink.SetAttribute("SaveOriCase", link.SaveOriCase ? "1" : "0");
         }
@@ -685,7 +685,7 @@ public class ESRtField : BOItem
         #endregion
 
         //加入dataType节点
-        f.AppendChild(DBField.m_Info(doc));
+        f.AppendChild(DBField.ToXmlElement(doc));
 
         // Fields of engine tables get no extra dataType attributes.
         if (!DBField.m_EngineTable)  //内部字段不需加附加信息
@@ -764,7 +764,7 @@ public class ESRtField : BOItem
             fStd.SetAttribute("BarcodeContainFldName", std.BarcodeContainFldName ? "1" : "0");
             fStd.SetAttribute("DistinctFromSelf", std.DistinctFromSelf ? "1" : "0");
             fStd.SetAttribute("CheckDescendant", std.CheckDescendant ? "1" : "0");
-            fStd.SetAttribute("ListFill", std.m_ListFill);
+            fStd.SetAttribute("ListFill", std.ListFill);
             fStd.SetAttribute("StdMia", std.StdMia ? "1" : "0");
             fStd.SetAttribute("LimitExpand", std.LimitExpand ? "1" : "0");
             fStd.SetAttribute("MergeFill", std.MergeFill ? "1" : "0");
@@ -819,7 +819,7 @@ public class ESRtField : BOItem
                     // linkRtfName is added only for 2D-barcode standards whose first standard has
                     // a link type other than unknown.
                     if (StdType == CESEnum_StdType.std2dBarcode)
-                        if (FldStdList[0].LinkType != CESEnum_StdLinkType.unknown)
+                        if (FldStdList[0].LinkType != CesEnum_2dBarcodeLinkType.None)
                             idPart.SetAttribute("linkRtfName", to.Content);
                 }
             }
@@ -916,7 +916,7 @@ public class ESRtField : BOItem
         IsPk= Pubfunc.getNodeAttr(fieldNode, "IfPk" ,0)==1;
         PicType= Pubfunc.getNodeAttr(fieldNode, "PicType" ,"");
         // The same Len attribute is read into both m_Len and, further down, L.
-        DBField.m_Len= Pubfunc.getNodeAttr(fieldNode, "Len" ,0);
+        DBField.DataLen= Pubfunc.getNodeAttr(fieldNode, "Len" ,0);
         DBField.Expr= Pubfunc.getNodeAttr(fieldNode, "Expr" ,"");
         IsIdentity= Pubfunc.getNodeAttr(fieldNode, "IsIdentity" ,0)==1;
         // Name is read from FldName on the child element, not from the Name attribute that m_Info

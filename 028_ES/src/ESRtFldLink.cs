@@ -1,6 +1,4 @@
-using ESDeveloper;
 using CLDBCommon;
-using com.SytaNo.ES.RuleWrapper;
 
 public class ESRtFldLink
 {

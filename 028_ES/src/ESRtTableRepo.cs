@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using ES_RulePubFunc;
 
 public class ESRtTableRepo : BOSet
 {
@@ -3096,12 +3095,12 @@ public class ESRtTableRepo : BOSet
             dataDomain = dataDomains.Item(fld.DataType);
             if (dataDomain != null)
             {
-                fld.DbField.DomainDataDec = dataDomain.DataDec;
-                fld.DbField.DomainDataLen = dataDomain.DataLen;
-                fld.DbField.DomainDescription = dataDomain.Description;
-                fld.DbField.DomainMatchPattern = dataDomain.MatchPattern;
-                fld.DbField.DomainOtherCanDesign = dataDomain.OtherCanDesign;
-                fld.DbField.DomainPreDefined = dataDomain.PreDefined;
+                fld.DBField.DomainDataDec = dataDomain.DataDec;
+                fld.DBField.DomainDataLen = dataDomain.DataLen;
+                fld.DBField.DomainDescription = dataDomain.Description;
+                fld.DBField.DomainMatchPattern = dataDomain.MatchPattern;
+                fld.DBField.DomainOtherCanDesign = dataDomain.OtherCanDesign;
+                fld.DBField.DomainPreDefined = dataDomain.PreDefined;
             }
         }
         //Standards
@@ -3858,7 +3857,7 @@ public class ESRtTableRepo : BOSet
                         {
                             fld.DataEncrypt = fld.DataEncrypt_0;
                             fld.DataDecrypt = fld.DataDecrypt_0;
-                            ESDbFld = fld.DbField;
+                            ESDbFld = fld.DBField;
                             ESDbFldRepo.UpdateOneField(ESDbFld,"DataEncrypt,DataDecrypt");
                         }
                     }

@@ -385,7 +385,7 @@ public class ESRtTableWordRepo:BOSet
             bool flag2 = CommitTrans(ref flag);
             if (flag2)
             {
-                x.AcceptChanges();
+                x.__n280381b4c8703632d91e387f();
             }
             return flag2;
         }

@@ -230,7 +230,7 @@ public class ESRtTables : BOList<ESRtTable>
             if (rt.Name != rt.Name_0)
                 iNum++;
 
-            rt.raiseABEvent();
+            rt.__n280381b4c8703632d91e387f();
         }
         if (iNum > 0)
         {
@@ -263,7 +263,7 @@ public class ESRtTables : BOList<ESRtTable>
                     hasSpecialFld = true;
                     int v = fld.Id; Pubfunc.f_appItemToList(v.ToString(), ref specialFlds, ",", false);
                 }
-                if (fld.LinkType != CESEnum_RtFldLinkType.rtfLinkNone)
+                if (fld.LinkType != Enum_LinkType.enolink)
                 {
                     hasLinkTo = true;
                     Pubfunc.f_appItemToList(fld.Id.ToString(), ref fldsHasLinkTo, ",", false);
@@ -591,7 +591,7 @@ public class ESRtTables : BOList<ESRtTable>
                         //下拉框是否值必须在下拉列表中
                         eField.SetAttribute("mia", fld.StdMia ? "1" : "0");
                     }
-                    else if (fld.StdType != CESEnum_StdType.stdNone)
+                    else if (fld.StdType != CESEnum_StdType.unknown)
                         eField.SetAttribute("sn", fld.StdName);
 
                     ////树形框或列表框属性
@@ -603,7 +603,7 @@ public class ESRtTables : BOList<ESRtTable>
                         eField.SetAttribute("mia", fld.StdMia ? "1" : "0");
                     }
 
-                    if (fld.SpecialBaseType == CESEnum_SpecialBaseType.signature && fld.StdType == CESEnum_StdType.stdNone)
+                    if (fld.SpecialBaseType == CESEnum_SpecialBaseType.signature && fld.StdType == CESEnum_StdType.unknown)
                     {
                         // A signature field with no standard type overrides the "s" attribute
                         // written above with -1.

@@ -2,7 +2,6 @@ using System;
 using System.Xml;
 using System.Data;
 using System.Collections.Generic;
-using ClESLibCs;
 
 /// <summary>
 /// One field to send to the web API: the destination field id and name, the expression that
@@ -212,8 +211,8 @@ public class cRuleWebApiWriter : cRuleBase
         {
             // JoinCond holds XML whose root's child elements carry "left" and "right" expressions.
             // Each side is rewritten, and the whole root is stored back below.
-            m_oTempXmlDoc.LoadXml(this.JoinCond);//带有表达式
-            XmlElement documentElement = m_oTempXmlDoc.DocumentElement;
+            m_xmllUtil.LoadXml(this.JoinCond);//带有表达式
+            XmlElement documentElement = m_xmllUtil.DocumentElement;
 
 
             string expr = "";
@@ -268,7 +267,7 @@ public class cRuleWebApiWriter : cRuleBase
             _PreCompile(st, replaceDtName, replaceFldNames);
 
             //-------
-            XmlElement eleSpecs = m_oTempXmlDoc.CreateElement("specs");
+            XmlElement eleSpecs = m_xmllUtil.CreateElement("specs");
 
 
             String stemp = "";
@@ -279,7 +278,7 @@ public class cRuleWebApiWriter : cRuleBase
 
 
 
-            eleSpec = m_oTempXmlDoc.CreateElement("spec");
+            eleSpec = m_xmllUtil.CreateElement("spec");
             eleSpecs.AppendChild(eleSpec);
 
             eleSpec.SetAttribute("usedb", "0");
@@ -299,7 +298,7 @@ public class cRuleWebApiWriter : cRuleBase
 
 
 
-            eleSpec = m_oTempXmlDoc.CreateElement("spec");
+            eleSpec = m_xmllUtil.CreateElement("spec");
             eleSpecs.AppendChild(eleSpec);
 
             eleSpec.SetAttribute("usedb", "1");
@@ -320,7 +319,7 @@ public class cRuleWebApiWriter : cRuleBase
 
             if (!String.IsNullOrEmpty(this.ExecCond))
             {
-                XmlElement eleCond = (XmlElement)(eleSpecs.AppendChild(m_oTempXmlDoc.CreateElement("cond")));
+                XmlElement eleCond = (XmlElement)(eleSpecs.AppendChild(m_xmllUtil.CreateElement("cond")));
                 eleCond.InnerXml = gens_checkExecCond(st, replaceDtName, replaceFldNames);
             }
 
@@ -440,7 +439,7 @@ public class cRuleWebApiWriter : cRuleBase
                 ref finalSql, ref bHasTableRef, ref eleSpec);
 
 
-            eleFld = m_oTempXmlDoc.CreateElement("fld");
+            eleFld = m_xmllUtil.CreateElement("fld");
 
             eleFld.SetAttribute("baseType", ((int)fillApi_fill.BaseType).ToString());
             eleFld.SetAttribute("expr", fillApi_fill.Expr);
@@ -574,7 +573,7 @@ public class cRuleWebApiWriter : cRuleBase
         des_execcond = _makeDesc_ExecCond(this.ExecCond, ref sByWhat);
 
         //------------String格式
-        XmlElement eleDsc = m_oTempXmlDoc.CreateElement("desc");
+        XmlElement eleDsc = m_xmllUtil.CreateElement("desc");
         // The full text goes in "txt", and the coloured parts follow as child nodes given by red,
         // green and blue components.
         eleDsc.SetAttribute("txt", sByWhat);

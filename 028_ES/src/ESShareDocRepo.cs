@@ -1,7 +1,5 @@
 using CLDBCommon;
 using ESBasic;
-using ESBasic.DataAccess;
-using ESBasic.Security;
 using System;
 using System.Collections.Generic;
 

@@ -1,7 +1,5 @@
 using System.Web;
 using ESBasic;
-using ESBasic.DataAccess;
-using ESBasic.Security;
 
 public class ESSheetProp : BOItem
 {

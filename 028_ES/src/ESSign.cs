@@ -8,9 +8,7 @@ using System.Xml.Serialization;
 using System.Net.Security;
 using System.IO;
 using System.IO.Compression;
-using ESBarcode;
 using CLDBCommon;
-using Pub_Server;
 using NPOI.HSSF.UserModel;
 using NPOI.XSSF.UserModel;
 using NPOI.SS.UserModel;
@@ -20,9 +18,6 @@ using NPOI.DDF;
 using NPOI.Util;
 using NPOI.HSSF.Record;
 
-using ESRule;
-using NBdTKHBjcNWlwTvKQNDbyIielwNF;
-using ESNfs;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 

@@ -85,9 +85,9 @@ public class ESSmCmdQry : cBO
         internal set { mvarId_ = value; }
     }
 
-    internal override void UpdateBaseData()
+    internal override void __n280381b4c8703632d91e387f()
     {
-        base.UpdateBaseData();
+        base.__n280381b4c8703632d91e387f();
         // Copies the current Id into Id_ each time base data is refreshed.
         Id_ = Id;
     }

@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using CLDBCommon;
 using System.Net.Sockets;
-using Pub_Server;
 
 public class ESSmCmd_Fill : BOItem
 {

@@ -2,8 +2,6 @@ using System;
 using System.Web;
 using System.Xml;
 using CLDBCommon;
-using CLESCoder_ModelDll;
-using CLESModelDll;
 
 /// <summary>
 /// Settings for sending text messages through a modem or a messaging platform. One record of this

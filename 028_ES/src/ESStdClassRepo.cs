@@ -124,7 +124,7 @@ public class ESStdClassRepo : BOSet
             // The item is marked as stored only after a successful commit.
             if (iok)
             {
-                bo.setExists();
+                bo.__n280381b4c8703632d91e387f();
             }
             return iok;
         }
@@ -190,7 +190,7 @@ public class ESStdClassRepo : BOSet
             bool iok = CommitTrans(ref beginTrans );
             if (iok)
             {
-                bo.setExists();
+                bo.__n280381b4c8703632d91e387f();
             }
             return iok;
         }

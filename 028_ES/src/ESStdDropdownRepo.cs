@@ -4,10 +4,7 @@ using System.Web;
 using System.Xml;
 using Newtonsoft.Json;
 using CLDBCommon;
-using ClESNfs_x64;
-using ClESRule_x64;
 using Microsoft.VisualBasic;
-using ESBarcode;
 
 /// <summary>
 /// 标准下拉数据
@@ -32,8 +29,8 @@ public class ESStdDropdownRepo : BOSet
         Undefined = -1
     }
     private const int MsgBase = 38700;
-    private ESType_DataRefRepo m_dataRefRepo = new ESType_DataRefRepo();
-    private ESSecurityRefRepo m_securityRefRepo = new ESSecurityRefRepo();
+    private ESDataRef m_dataRefRepo = new ESDataRef();
+    private ESDataRef m_securityRefRepo = new ESDataRef();
     public ESStdDropdownRepo()
     {
         Init_();
@@ -265,7 +262,7 @@ public class ESStdDropdownRepo : BOSet
                 return false;
 
             //处理数据引用
-            if (!m_dataRefRepo.SaveDataRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.Relation.RelaRtts,
+            if (!m_dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.Relation.RelaRtts,
                 x.Relation.RelaRtfs, x.Relation.RelaDataTables, x.Relation.RelaDataFields))
             {
                 SetErr(m_dataRefRepo.ErrInfo);
@@ -311,13 +308,13 @@ public class ESStdDropdownRepo : BOSet
                 return false;
 
             //处理数据引用
-            if (!m_dataRefRepo.SaveDataRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.Relation.RelaRtts,
+            if (!m_dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.Relation.RelaRtts,
                 x.Relation.RelaRtfs, x.Relation.RelaDataTables, x.Relation.RelaDataFields))
             {
                 SetErr(m_dataRefRepo.ErrInfo);
                 return false;
             }
-            if (!m_securityRefRepo.RefreshSecurityRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+            if (!m_securityRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
             {
                 SetErr(m_securityRefRepo.ErrInfo);
                 return false;
@@ -354,7 +351,7 @@ public class ESStdDropdownRepo : BOSet
                 return false;
 
             //数据引用
-            if (!m_dataRefRepo.SaveDataRefs(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", ""))//把rtts/rtfs/dts/dfs中的引用关系都删除掉
+            if (!m_dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", ""))//把rtts/rtfs/dts/dfs中的引用关系都删除掉
             {
                 SetErr(m_dataRefRepo.ErrInfo);
                 return false;
@@ -466,7 +463,7 @@ public class ESStdDropdownRepo : BOSet
                 ThrowError(MainTable.ErrInfo);
             }
             //处理数据引用
-            if (!m_securityRefRepo.RefreshSecurityRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+            if (!m_securityRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
             {
                 ThrowError(m_securityRefRepo.ErrInfo);
             }

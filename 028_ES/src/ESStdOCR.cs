@@ -1,4 +1,3 @@
-using ESBase;
 using System.Collections.Generic;
 
 public class ESOCRPart

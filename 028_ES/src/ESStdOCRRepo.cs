@@ -1,5 +1,4 @@
 using CLDBCommon;
-using ESBase;
 
 /// <summary>
 /// Repository for OCR templates. The main table ES_FillStd is read through the view ES_v_StdOCR,
@@ -26,7 +25,7 @@ public class ESStdOCRRepo : BOSet
 	/// <param name="st"></param>
 	/// <param name="otherDB"></param>
 	/// <param name="localDbKey"></param>
-	public new void Connect(ESBase.CESTypeConnState st, string otherDB = "", string localDbKey = "")
+	public new void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")
 	{
 		// The base connection is opened first because m_oDba, which the helpers join next, comes
 		// from it.

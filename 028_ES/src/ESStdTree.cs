@@ -1,4 +1,3 @@
-using ESBase;
 using System;
 using System.Xml;
 
@@ -274,7 +273,7 @@ public class ESStdTree : StdBase
         }
 
         ruleQry.RuleName = this.Name;
-        ruleQry.RuleType = cReportUtil.Enum_RuleType.eRuleQrySimple;
+        ruleQry.RuleType = Enum_RuleType.eRuleQrySimple;
         ruleQry.Dts = this.Ds.DtName;
         ruleQry.FilterCond = this.Ds.DtFilter;
         // The extra filter is wrapped in parentheses and joined to any existing filter with the
@@ -310,17 +309,17 @@ public class ESStdTree : StdBase
                 {
                     //填充
                     GradeFld(i, ref fldId, ref fldName, ref ordType);
-                    ruleQry.FillManner.Add(fldId, fldName, tableName + "." + fldName, cReportUtil.Enum_RuleFillOp.esFillOpSetVal, ordType, 1);
+                    ruleQry.FillManner.Add(fldId, fldName, tableName + "." + fldName, Enum_RuleFillOp.esFillOpSetVal, ordType, 1);
                 }
                 break;
             case CESEnum_TreeStyle.keylens:
-                ruleQry.FillManner.Add(1, "k", tableName + "." + this.CodeFldName, cReportUtil.Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.classFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 1);
-                ruleQry.FillManner.Add(2, "v", tableName + "." + this.DispFldName, cReportUtil.Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.ShowFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 2);
+                ruleQry.FillManner.Add(1, "k", tableName + "." + this.CodeFldName, Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.classFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 1);
+                ruleQry.FillManner.Add(2, "v", tableName + "." + this.DispFldName, Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.ShowFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 2);
                 break;
             case CESEnum_TreeStyle.selfprop:
-                ruleQry.FillManner.Add(1, "fk", tableName + "." + this.FKeyFldName, cReportUtil.Enum_RuleFillOp.esFillOpSetVal, CESEnum_OrdType.eOrderByNone, 1);
-                ruleQry.FillManner.Add(2, "k", tableName + "." + this.KeyFldName, cReportUtil.Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.classFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 2);
-                ruleQry.FillManner.Add(3, "v", tableName + "." + this.DispFldName, cReportUtil.Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.ShowFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 3);
+                ruleQry.FillManner.Add(1, "fk", tableName + "." + this.FKeyFldName, Enum_RuleFillOp.esFillOpSetVal, CESEnum_OrdType.eOrderByNone, 1);
+                ruleQry.FillManner.Add(2, "k", tableName + "." + this.KeyFldName, Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.classFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 2);
+                ruleQry.FillManner.Add(3, "v", tableName + "." + this.DispFldName, Enum_RuleFillOp.esFillOpSetVal, (this.OrdBy == CESEnum_TreeOrderBy.ShowFld) ? this.OrdType : CESEnum_OrdType.eOrderByNone, 3);
                 break;
         }
 
@@ -361,7 +360,7 @@ public class ESStdTree : StdBase
     {
         XmlElement aStdElm = oDoc.CreateElement("std");
         // The type is taken from ESEnum_StdType.ESStdTree, not from the StdType property.
-        aStdElm.SetAttribute("StdType", ((int)ESEnum_StdType.ESStdTree).ToString());
+        aStdElm.SetAttribute("StdType", ((int)ESStdTree).ToString());
         aStdElm.SetAttribute("Name", this.Name);
         aStdElm.SetAttribute("otherCanDesign", (this.OtherCanDesign == true ? "1" : "0"));
         aStdElm.SetAttribute("BuiltIn", (this.BuiltIn == true ? "1" : "0"));

@@ -1,4 +1,3 @@
-using ESBase;
 using System.Web;
 
 /// <summary>

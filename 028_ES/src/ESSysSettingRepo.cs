@@ -2,10 +2,8 @@ using CLDBCommon;
 using System;
 using System.Collections.Generic;
 using ESBasic;
-using ESRule;
 using System.Linq;
 using System.IO;
-using ESBasic.Security;
 using Newtonsoft.Json;
 
 public class ESSysSettingRepo : BOSet

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Security.Cryptography;
-using CommLib_Lorvara;
 
 [ES3Object]
 public class CESType_FilterTaskSche
@@ -146,7 +145,7 @@ public class ESTaskSche
 	}
 }
 
-public class ESSchedule : CommLib_Lorvara.BOItem
+public class ESSchedule : BOItem
 {
 	private CESEnum_TimeUnit mCycle;
 	private int mCycleNum;
@@ -362,7 +361,7 @@ public class ESSchedule : CommLib_Lorvara.BOItem
 
 	public string Description()
 	{
-		if (Cycle == CESEnum_TimeUnit.tuNull)
+		if (Cycle == CESEnum_TimeUnit.tuNone)
 		{
 			return "";
 		}
@@ -379,7 +378,7 @@ public class ESSchedule : CommLib_Lorvara.BOItem
 				{
 					if (Wks[i - 1] == '1')
 					{
-						CommLib.Pubfunc.f_appItemToList(ResourceExternal.Name(3206 + i), ref strWks, ",", false);
+						Pubfunc.f_appItemToList(ResourceExternal.Name(3206 + i), ref strWks, ",", false);
 					}
 				}
 				strTimes = GetErrMsg(3202, CycleNum.ToString(), strWks);
@@ -729,7 +728,7 @@ public class ESSchedule : CommLib_Lorvara.BOItem
 	}
 }
 
-public class ESAutoTask : CommLib_Lorvara.BOItem
+public class ESAutoTask : BOItem
 {
 	public new string Name = "";
 	public string Name_0 = "";				// 改名前的名称
@@ -831,7 +830,7 @@ public class ESAutoTask : CommLib_Lorvara.BOItem
 
 }
 
-public class ESAutoTasks : CommLib_Lorvara.BOList<ESAutoTask>
+public class ESAutoTasks : BOList<ESAutoTask>
 {
 	public ESAutoTasks()
 	{ }

@@ -41,7 +41,7 @@ public class ESTmpNoticeRepo : BOSet
         dav.JoinTrans(x);
     }
 
-    private cx dav = new cx();
+    private ESDataRef dav = new ESDataRef();
 
     public ESTmpNoticeRepo()
     {
@@ -253,7 +253,7 @@ public class ESTmpNoticeRepo : BOSet
                 ThrowError(tbl.ErrInfo);
             // Runs inside the same transaction through the Connect and JoinTrans overrides, so the
             // reference data commits or rolls back with the template.
-            if (!dav.cew(ESEnum.Enum_DataRef_RefType.eRefInNoticeExp, x.RtId, ruleRelationRcCond.RelaRtts, ruleRelationRcCond.RelaRtfs, ruleRelationRcCond.RelaDataTables, ruleRelationRcCond.RelaDataFields, refIdMapOperator))
+            if (!dav.SetDataRef(Enum_DataRef_RefType.eRefInNoticeExp, x.RtId, ruleRelationRcCond.RelaRtts, ruleRelationRcCond.RelaRtfs, ruleRelationRcCond.RelaDataTables, ruleRelationRcCond.RelaDataFields, refIdMapOperator))
                 ThrowError(dav.ErrInfo);
             if (bExprChged)
             {

@@ -10,7 +10,7 @@ using CLDBCommon;
 
 public class ESTmpWordRepo : cBORepo
 {
-    cDataRefRepo dataRefRepo = new cDataRefRepo();
+    ESDataRef dataRefRepo = new ESDataRef();
 
     /*
      * Overrides base class function
@@ -1134,9 +1134,9 @@ public class ESTmpWordRepo : cBORepo
             if (!rrepo.DeleteRefsInRuleBaseRTs_CommonFieldDef(x.RtId))
                 ThrowError(rrepo.ErrInfo);
 
-            dataRefRepo.DeleteRefs(Enum_DataRef_RefType.eRefInLockExp, x.RtId);
-            dataRefRepo.DeleteRefs(Enum_DataRef_RefType.eRefInLockDeleteExp, x.RtId);
-            dataRefRepo.DeleteRefs(Enum_DataRef_RefType.eRefInCustomQry, x.RtId);
+            dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, x.RtId);
+            dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInLockDeleteExp, x.RtId);
+            dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInCustomQry, x.RtId);
 
             ESRtTableRepo trepo = new ESRtTableRepo();
             trepo.JoinTrans(this.m_oDba);

@@ -53,7 +53,7 @@ public class ESTodoNums :
     }
     TodoNumRepository sn_ = new TodoNumRepository();
     WxWorkItemsRepository _wiRep = new WxWorkItemsRepository();
-    CLDBCommon.CESTypeConnState _cnnT;
+    CESTypeConnState _cnnT;
     public ESTodoNums()
     { }
     public ESTodoNums(CESTypeConnState cnnT)

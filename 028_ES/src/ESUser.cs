@@ -1,13 +1,9 @@
-using ClESNfs_x64;
-using CLDBCommon_x64;
-using ClESRule_x64;
 using System;
 using System.Collections.Generic;
 using System.Net.NetworkInformation;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
 
-using CoESDBWrapperLib_x64;
 
 public class ESUser : BOItem
 {
@@ -489,7 +485,7 @@ public class ESUser : BOItem
         this.MailAccountPwd = "";
         this.AccessToken = "";
     }
-    internal override void OnSaved()
+    internal override void __n280381b4c8703632d91e387f()
     {
         ExistsInDB = true;
         _originalId = Id;

@@ -3,7 +3,6 @@ using System.Windows.Forms;
 using System.Security.Cryptography;
 using CLDBCommon;
 using Newtonsoft.Json;
-using Pubdb;
 
 public class ESUser1 : BOItem {
 

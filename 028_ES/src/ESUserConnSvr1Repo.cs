@@ -6,9 +6,7 @@ using System.Net.Mail;
 using System.Threading;
 using System.Xml;
 using System.Diagnostics;
-using CoESDBWrapperLib_x64;
 using CLDBCommon;
-using ESBarcode;
 
 using System.Text;
 using System.Security.Cryptography;

@@ -3,16 +3,10 @@ using System.Net.Mail;
 
 using CLDBCommon;
 using Microsoft.VisualBasic;
-using CoESDBWrapperLib;
 using System.IO;
 using ESCore;
-using ESCore.WorkFlow;
 using Exception = System.Exception;
 
-using QueryAutoFillInfo = ESCore.QueryAutoFillInfo;
-using QueryInfo = ESCore.QueryInfo;
-using Resources = ESCore.Resources;
-using User = ESCore.User;
 
 using System.Web.UI;
 

@@ -1,7 +1,4 @@
-using CDBBase;
-using CDBBase.CBO;
 using ESBasic;
-using ESBasic.Security;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,5 +1,4 @@
 using System;
-using CoreDataBase;
 
 public partial class ESUserRepo : BOSet
 {

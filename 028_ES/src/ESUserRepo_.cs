@@ -3,9 +3,6 @@ using System.Data;
 using System.IO;
 using System.Text;
 using CLDBCommon;
-using CLESNfslib;
-using ClESDevUtil;
-using CLESMsgBox;
 using System.Net;
 
 public partial class ESUserRepo : BOSet

@@ -1,7 +1,5 @@
 using System;
 using ESBasic;
-using ESBasic.DataAccess;
-using ESBasic.Security;
 using System.Xml;
 using System.Drawing;
 using System.IO;

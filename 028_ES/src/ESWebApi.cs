@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
-using net.dalravex.app.Common.ES.Enum;
 
 public class ESWebApi : BOItem
 {

@@ -1,7 +1,4 @@
 using CLDBCommon;
-using CLESNfs;
-using CLESRule;
-using Interop.CoESDBWrapperLib_x64;
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -1,5 +1,4 @@
 using System;
-using BF;
 using CLDBCommon;
 
 public class ESWebApiFld

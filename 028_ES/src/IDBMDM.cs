@@ -59,7 +59,7 @@ public class IDBMDM : IDBM20
 	/// <param name="bkPath">备份文件目录</param>
 	/// <param name="bkFileName">备份文件名称</param>
 	/// <returns>是否成功</returns>
-	public override bool RestoreDB(string db, string bkPath, string bkFileName, CLCore.CESTypeConnState st,
+	public override bool RestoreDB(string db, string bkPath, string bkFileName, CESTypeConnState st,
 		string manageTool, bool withLog = true)
 	{
 		string logFileName = "restore_" + bkFileName.Replace(".dmp", ".log");
@@ -81,7 +81,7 @@ public class IDBMDM : IDBM20
 			}
 			else
 				{
-				SetErr(CLCore.ResourceExternal.LoadResString("40816", "您选择的还原文件不正确，请检查。"), CESEnum_ErrType.Customed, ""); 	
+				SetErr(ResourceExternal.LoadResString("40816", "您选择的还原文件不正确，请检查。"), CESEnum_ErrType.Customed, ""); 	
 				return false;
 			}
 			#endregion
@@ -112,7 +112,7 @@ public class IDBMDM : IDBM20
 			Pubfunc.runCmd(cmdExec, ref dimpOutput, true);
 			if (DmResultChecker.IsImportSuccess(dimpOutput) || dimpOutput.Contains("成功终止导入, 没有出现警告"))
 				return true;
-			SetErr(CLCore.ResourceExternal.LoadResString("40817", "还原失败，详细请查看备份目录下的日志。" + Pubfunc.FileSpec(bkPath, logFileName)),
+			SetErr(ResourceExternal.LoadResString("40817", "还原失败，详细请查看备份目录下的日志。" + Pubfunc.FileSpec(bkPath, logFileName)),
 				CESEnum_ErrType.Customed, "");
 			return false;
 		}
@@ -162,6 +162,13 @@ public class IDBMDM : IDBM20
 		}
 	}
 	#endregion
+	// DM keeps each database as a schema of the one instance, so the main database is a schema too.
+	public override bool CreateMainDB(string db) { return CreateDB(db, ""); }
+	public override bool DropMainDB(string db) { return DropDB(db); }
+	public override bool EmptystrIsNull()
+	{
+		throw new Exception("未实现");
+	}
 	#region "模式相关"
 	/// <summary>
 	/// 删除一个模式
@@ -180,7 +187,7 @@ public class IDBMDM : IDBM20
 			bool succ = m_oDba.ExecSql(ref sql, param);
 			if (!succ)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
 			return CommitTrans(ref tran);
@@ -213,7 +220,7 @@ public class IDBMDM : IDBM20
 			bool succ = m_oDba.ExecSql(ref sql, param);
 			if (!succ)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
 			return CommitTrans(ref tran);
@@ -236,7 +243,7 @@ public class IDBMDM : IDBM20
 	/// <param name="bkFileName">备份文件名称</param>
 	/// <returns>是否成功</returns>
 	public override bool BackupDB(string db, string bkPath, string bkFileName, 
-		CLCore.CESTypeConnState st, string manageTool, bool withLog = true)
+		CESTypeConnState st, string manageTool, bool withLog = true)
 	{
 		string logFileName = "backup_" + bkFileName.Replace(".dmp", ".log");
 		try
@@ -270,7 +277,7 @@ public class IDBMDM : IDBM20
 			Pubfunc.runCmd(cmdExec, ref dexpOutput, true);
 			if (dexpOutput.Contains("成功终止导出, 没有出现警告") || DmResultChecker.IsExportSuccess(dexpOutput))
 				return true;
-			SetErr(CLCore.ResourceExternal.LoadResString("40818", "备份失败，详细请查看备份目录下的日志。") + Pubfunc.FileSpec(bkPath, logFileName),
+			SetErr(ResourceExternal.LoadResString("40818", "备份失败，详细请查看备份目录下的日志。") + Pubfunc.FileSpec(bkPath, logFileName),
 				CESEnum_ErrType.Customed, "");
 			return false;
 		}

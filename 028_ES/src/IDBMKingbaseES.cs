@@ -31,7 +31,7 @@ public class IDBMKingbaseES : IDBM20
 			m_oDba.CommitTrans();
 			if (m_oDba.errNumber != 0)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
 			return true;
@@ -57,7 +57,7 @@ public class IDBMKingbaseES : IDBM20
 			m_oDba.CommitTrans();
 			if (m_oDba.errNumber != 0)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
 			return true;
@@ -131,7 +131,7 @@ public class IDBMKingbaseES : IDBM20
 	/// <param name="bkPath">备份文件目录</param>
 	/// <param name="bkFileName">备份文件名称</param>
 	/// <returns>是否成功</returns>
-	public override bool RestoreDB(string db, string bkPath, string bkFileName, CLCore.CESTypeConnState st, 
+	public override bool RestoreDB(string db, string bkPath, string bkFileName, CESTypeConnState st, 
 		string manageTool, bool withLog = true)
 	{
 		string backupFile = bkPath + Path.DirectorySeparatorChar + bkFileName;
@@ -152,7 +152,7 @@ public class IDBMKingbaseES : IDBM20
 			}
 			else
 			{
-				SetErr(CLCore.ResourceExternal.LoadResString("40816", "您选择的还原文件不正确，请检查。"), CESEnum_ErrType.Customed, "");
+				SetErr(ResourceExternal.LoadResString("40816", "您选择的还原文件不正确，请检查。"), CESEnum_ErrType.Customed, "");
 				return false;
 			}
 			#endregion
@@ -268,7 +268,7 @@ public class IDBMKingbaseES : IDBM20
 			bool succ = m_oDba.ExecSql(ref sql, param);
 			if (!succ)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
 			return CommitTrans(ref tran);
@@ -301,7 +301,7 @@ public class IDBMKingbaseES : IDBM20
 			bool succ = m_oDba.ExecSql(ref sql, param);
 			if (!succ)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
 			return CommitTrans(ref tran);
@@ -323,7 +323,7 @@ public class IDBMKingbaseES : IDBM20
 	/// <param name="bkPath">备份文件目录</param>
 	/// <param name="bkFileName">备份文件名称</param>
 	/// <returns>是否成功</returns>
-	public override bool BackupDB(string db, string bkPath, string bkFileName, CLCore.CESTypeConnState st, 
+	public override bool BackupDB(string db, string bkPath, string bkFileName, CESTypeConnState st, 
 		string manageTool, bool withLog = true)
 	{
 		string schemaName = db;
@@ -366,14 +366,14 @@ public class IDBMKingbaseES : IDBM20
 			Pubfunc.runCmd(cmdExec, ref kbdumpOutput, true);
 			if (!File.Exists(backupFile))
 			{
-				SetErr(CLCore.ResourceExternal.LoadResString("40819", "备份失败。"), CESEnum_ErrType.Customed, "");
+				SetErr(ResourceExternal.LoadResString("40819", "备份失败。"), CESEnum_ErrType.Customed, "");
 				return false;
 			}
 			var f = new FileInfo(backupFile);
 			if (f.Length == 0)
 			{
 				f.Delete();
-				SetErr(CLCore.ResourceExternal.LoadResString("40819", "备份失败。"), CESEnum_ErrType.Customed, "");
+				SetErr(ResourceExternal.LoadResString("40819", "备份失败。"), CESEnum_ErrType.Customed, "");
 				return false;
 			}
 			return true;
@@ -578,7 +578,7 @@ public class IDBMKingbaseES : IDBM20
 				bResult = m_oDba.ExecSql(ref sql, oParams);
 				if (!bResult)
 				{
-					SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+					SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 					return false;
 				}
 				oldName = oldName + "123456";
@@ -587,7 +587,7 @@ public class IDBMKingbaseES : IDBM20
 			bResult = m_oDba.ExecSql(ref sql, oParams);
 			if (!bResult)
 			{
-				SetErr(m_oDba.errDescription, m_oDba.errNumber, CLCore.CESEnum_ErrType.Customed);
+				SetErr(m_oDba.errDescription, m_oDba.errNumber, CESEnum_ErrType.Customed);
 				return false;
 			}
             return CommitTrans(ref tran);

@@ -5,10 +5,7 @@ using System.Drawing;
 using System.Linq;
 using System.Text;
 using CLDBCommon;
-using CLEmail;
 using ESBasic;
-using ESBasic.Helpers;
-using ESFramework_glob.YW_DB_FUNC_WX;
 
 public class MbFuncInfoRepository : BOSet
 {
@@ -894,7 +891,7 @@ public class MbFuncInfoRepository : BOSet
         {
             return;
         }
-        ESDataRefRepo ele = new ESDataRefRepo();
+        ESDataRef ele = new ESDataRef();
         ele.Connect(this.st);
 
         MbInventoryListRepository listRepo = new MbInventoryListRepository(this.st, false);

@@ -6,7 +6,6 @@ using System.Xml;
 using CLDBCommon;
 using System.Data.OleDb;
 using Newtonsoft.Json.Linq;
-using ESEnums;
 
 /// <summary>
 /// Repository of MbInventoryList

@@ -189,7 +189,7 @@ public partial class MbInventoryListRepository : BOSet
 		}
 		catch (Exception ex)
 		{
-			SetErr("Error in MbInventoryList.Delete: " + ex.Message, CLDBCommon.CESEnum_ErrType.Customed);
+			SetErr("Error in MbInventoryList.Delete: " + ex.Message, CESEnum_ErrType.Customed);
 			return false;
 		}
 		finally
@@ -280,7 +280,7 @@ public partial class MbInventoryListRepository : BOSet
 		}
 		catch(Exception ex)
 		{
-			SetErr("Error in MbInventoryList.Delete: " + ex.Message, CLDBCommon.CESEnum_ErrType.Customed);
+			SetErr("Error in MbInventoryList.Delete: " + ex.Message, CESEnum_ErrType.Customed);
 			return false;
 		}
 		finally
@@ -317,7 +317,7 @@ public partial class MbInventoryListRepository : BOSet
 		{
 			ThrowError(ErrInfo);
 		}  
-		data_.OnSaved();//事后事件
+		data_.__n280381b4c8703632d91e387f();//事后事件
 	}
  
 
@@ -399,7 +399,7 @@ public partial class MbInventoryListRepository : BOSet
 		}
 		catch (Exception ex)
 		{
-			SetErr("Error in MbInventoryList.Save:" + ex.Message, CLDBCommon.CESEnum_ErrType.Customed);
+			SetErr("Error in MbInventoryList.Save:" + ex.Message, CESEnum_ErrType.Customed);
 			return false;
 		} 
 		finally

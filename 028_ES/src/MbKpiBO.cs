@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using CoAppCmn;
 using CLDBCommon;
 using System.Xml;
 

@@ -8,7 +8,6 @@ using System.Data;
 using System.Collections.Concurrent;
 using Newtonsoft.Json;
 using System.Web;
-using ESBarcode;
 
 public class MbKpiRepository : BOSet
 {
@@ -50,7 +49,7 @@ public class MbKpiRepository : BOSet
         MainTable.AddField("Dts", ESDataTypes.VarChar, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
         MainTable.AddField("JoinCond", ESDataTypes.VarChar, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
     }
-    cx cx1 = new cx();
+    ESDataRef cx1 = new ESDataRef();
     public MbKpiRepository( ) : base()
     {
         
@@ -219,7 +218,7 @@ public class MbKpiRepository : BOSet
             }
             //删除已经被删除的从表数据
             itemDao.Clear(x.KPId);
-            cx1.cew(Enum_DataRef_RefType.eRefInMbKpi, x.KPId.ToString(), x.hnu.RelaRtts, x.hnu.RelaRtfs, x.hnu.RelaDataTables, x.hnu.RelaDataFields);
+            cx1.SetDataRef(Enum_DataRef_RefType.eRefInMbKpi, x.KPId.ToString(), x.hnu.RelaRtts, x.hnu.RelaRtfs, x.hnu.RelaDataTables, x.hnu.RelaDataFields);
 
             return CommitTrans(ref isTopTrans);
         }
@@ -261,7 +260,7 @@ public class MbKpiRepository : BOSet
                     return false;
                 }
             }
-            cx1.cew(Enum_DataRef_RefType.eRefInMbKpi, x.KPId.ToString(), "", "", "", "", "");
+            cx1.SetDataRef(Enum_DataRef_RefType.eRefInMbKpi, x.KPId.ToString(), "", "", "", "", "");
             return CommitTrans(ref isTopTrans);
         }
         catch (System.Exception ex)

@@ -3,7 +3,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using ESDataProvider;
 
 #endregion
 
@@ -17,12 +16,12 @@ public class MbListItemGridRepository : BOSet
 	{
 		MainTable.SetTableName("ES_MbListItemGrid", "ES_v_MbListItemGrid");
 
-		MainTable.AddField("ListItemId", ESDataTypes.Int, isKey: true, syscolId: CESEnum_SysId.none);
-		MainTable.AddField("FldIndex", ESDataTypes.Int, syscolId: CESEnum_SysId.none );
-        MainTable.AddField("TabId", ESDataTypes.Int, isKey: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldId", ESDataTypes.Int, isKey: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldName", ESDataTypes.String, dbLength: 256, syscolId: CESEnum_SysId.none, canNull: true);
-        MainTable.AddField("UpdTime", ESDataTypes.DateTime, syscolId: CESEnum_SysId.none, pkAutoIncreaseTag: false);
+		MainTable.AddField("ListItemId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+		MainTable.AddField("FldIndex", ESDataTypes.Int, sysIdName: CESEnum_SysId.none );
+        MainTable.AddField("TabId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+        MainTable.AddField("FldId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+        MainTable.AddField("FldName", ESDataTypes.String, strLen: 256, syscolId: CESEnum_SysId.none, canNull: true);
+        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, pkAutoIncreaseTag: false);
     }
 
     //  备用于查询模式的表达式定义
@@ -30,12 +29,12 @@ public class MbListItemGridRepository : BOSet
     {
         MainTable.SetTableName("ES_MbListItemGrid", "ES_v_MbListItemGridForQry");
 
-        MainTable.AddField("ListItemId", ESDataTypes.Int, isKey: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldIndex", ESDataTypes.Int, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("TabId", ESDataTypes.Int, isKey: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldId", ESDataTypes.Int, isKey: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldName", ESDataTypes.String, dbLength: 256, syscolId: CESEnum_SysId.none, canNull: true);
-        MainTable.AddField("UpdTime", ESDataTypes.DateTime, syscolId: CESEnum_SysId.none, pkAutoIncreaseTag: false);
+        MainTable.AddField("ListItemId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+        MainTable.AddField("FldIndex", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
+        MainTable.AddField("TabId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+        MainTable.AddField("FldId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+        MainTable.AddField("FldName", ESDataTypes.String, strLen: 256, syscolId: CESEnum_SysId.none, canNull: true);
+        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, pkAutoIncreaseTag: false);
     }
 
     public MbListItemGridRepository()

@@ -3,9 +3,6 @@
 using System.Collections.Generic;
 using System.Xml;
 using CLDBCommon;
-using ESDataProvider;
-using Zalrirel2.Repository.Common.UserRepository;
-using ESType;
 using System;
 using System.Text.RegularExpressions;
 #endregion
@@ -18,7 +15,7 @@ public class MbListRepository : BOSet
 {
 	private MbListItemRepository _listItemRepo;
     private MbFuncInfoRepository _funcInfoRepo = new MbFuncInfoRepository();
-    private cx _dataRefEditor = new cx();
+    private ESDataRef _dataRefEditor = new ESDataRef();
 
 	public MbListRepository() 
 	{
@@ -50,12 +47,12 @@ public class MbListRepository : BOSet
 	{
 		MainTable.SetTableName("ES_MbList");
 
-		MainTable.AddField("ListId", ESDataTypes.Int, syscolId: CESEnum_SysId.SysIdMbListId, isKey: true);
-		MainTable.AddField("ApplyTo", ESDataTypes.Int, syscolId: CESEnum_SysId.none);
-		MainTable.AddField("ListItemMaxHeight", ESDataTypes.Int, syscolId: CESEnum_SysId.none);
-		MainTable.AddField("ShowType", ESDataTypes.Int, syscolId:  CESEnum_SysId.none);
-        MainTable.AddField("State", ESDataTypes.Int, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("UpdTime", ESDataTypes.DateTime, syscolId: CESEnum_SysId.none, pkAutoIncreaseTag: false);
+		MainTable.AddField("ListId", ESDataTypes.Int, sysIdName: CESEnum_SysId.SysIdMbListId, isKey: true);
+		MainTable.AddField("ApplyTo", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
+		MainTable.AddField("ListItemMaxHeight", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
+		MainTable.AddField("ShowType", ESDataTypes.Int, sysIdName:  CESEnum_SysId.none);
+        MainTable.AddField("State", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
+        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, pkAutoIncreaseTag: false);
     }
 
 	private MbList GetCurDBOne( int nPos = 0)
@@ -205,7 +202,7 @@ public class MbListRepository : BOSet
                 {
                     _convertRttFld2BasedOnDbTableFld(rr, func.LinkId);
 
-                    if(!_dataRefEditor.UpdateDataRelationship(
+                    if(!_dataRefEditor.SetDataRef(
                             Enum_DataRef_RefType.eRefInMbList,
                             x.ListId.ToString(),
                             rr.RelaRtts,

@@ -1,5 +1,4 @@
 using CLDBCommon;
-using CLDBCommon.JsonDB;
 
 /// <summary>
 /// MbPage 的摘要说明

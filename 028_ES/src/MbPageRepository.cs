@@ -37,7 +37,7 @@ public class MbPageRepository:BOSet
     /// <summary>
     /// Init_ has already run through this(), so the table is defined before connecting.
     /// </summary>
-    public MbPageRepository(CLDBCommon.CESTypeConnState Setlink)
+    public MbPageRepository(CESTypeConnState Setlink)
         :this()
     {
         Connect(Setlink, "", "");
@@ -59,10 +59,10 @@ public class MbPageRepository:BOSet
     //调用之前，先调用ClearValueAndFilter();
     private void _SetModelValues(MbPage b)
     {
-        MainTable.SetFldValue("PageId", b.PageId, 0, false, null, CLDBCommon.Enum_FldValueState.normal, true, false, true);
-        MainTable.SetFldValue("ScenarioId", b.ScenarioId, 0, false, null, CLDBCommon.Enum_FldValueState.normal, true, false, true);
-        MainTable.SetFldValue("PageTitle", b.PageTitle, 0, false, null, CLDBCommon.Enum_FldValueState.normal, true, false, true);
-        MainTable.SetFldValue("PageOrder", b.PageOrder, 0, false, null, CLDBCommon.Enum_FldValueState.normal, true, false, true);
+        MainTable.SetFldValue("PageId", b.PageId, 0, false, null, Enum_FldValueState.normal, true, false, true);
+        MainTable.SetFldValue("ScenarioId", b.ScenarioId, 0, false, null, Enum_FldValueState.normal, true, false, true);
+        MainTable.SetFldValue("PageTitle", b.PageTitle, 0, false, null, Enum_FldValueState.normal, true, false, true);
+        MainTable.SetFldValue("PageOrder", b.PageOrder, 0, false, null, Enum_FldValueState.normal, true, false, true);
      }
 
     public List<MbPage> GetAll(int scenarioId)

@@ -370,7 +370,7 @@ public class MbRangeItemRepository : BOSet
                 // Each layout entry names its trigger field and hidden fields by full name in the
                 // template. They are turned back into "rttId.rtfId" pairs in Fid and HiddenFlds
                 // here.
-                var layout = JsonConvert.DeserializeObject<List<Rt.WW.Mgr.WWService.DynamicLayout>>(item.DynamicLayout);
+                var layout = JsonConvert.DeserializeObject<List<DynamicLayout>>(item.DynamicLayout);
                 foreach (var d in layout) {
                     rtfId = 0;
                     rttId = 0;
@@ -463,7 +463,7 @@ public class MbRangeItemRepository : BOSet
         var fullName = rtts.FindFldFullName(item.RtfId);
 
         if (!string.IsNullOrEmpty(item.DynamicLayout)) {
-            var layout = JsonConvert.DeserializeObject<List<Rt.WW.Mgr.WWService.DynamicLayout>>(item.DynamicLayout);
+            var layout = JsonConvert.DeserializeObject<List<DynamicLayout>>(item.DynamicLayout);
             int fid;
             string fids = "";
             foreach (var l in layout) {

@@ -1,6 +1,5 @@
 using System;
 using CLDBCommon;
-using ESCommFunc;
 
 
 public class MbScenarioLink

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using CLDBCommon;
 using System.Xml;
-using ESCommFunc;
 
 using System.Data;
 

@@ -1,5 +1,4 @@
 using CLDBCommon;
-using Rt.WW.Mgr.WWService;
 using System.Collections.Generic;
 
 using System.Xml.Serialization;

@@ -2,24 +2,9 @@ using ESCore;
 using System;
 using System.Collections.Generic;
 using System.Web;
-using ESBase.DynamicObj;
-using ESBase.Util.DB;
-using ESBase.Helpers;
-using ESBase.Interface.Dao;
-using ESBase.Util.FuncTools;
 using Newtonsoft.Json;
-using ESCore.Dao.DBProvider;
-using ESBaseData.DBFactory;
 using System.Data.Common;
-using ESBaseData.DAO;
-using ESCore.Dao;
-using ESCore.SessionData;
-using ESCore.SessionData.UserSolution;
-using ESBase.Const;
 using System.Data.OleDb;
-using ESCore.DataBO;
-using ESCore.Je;
-using ESBase.Util;
 
 /// <summary>
 /// Describes a table for a form. Fields holds its field descriptions, and RttId links them to the

@@ -1,4 +1,3 @@
-using ESCore2.AdvanceDataShow;
 using CLDBCommon;
 using System;
 using System.Collections.Generic;

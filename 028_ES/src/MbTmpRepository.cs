@@ -1,6 +1,5 @@
 using System;
 using System.Xml;
-using ESCore2.AdvanceDataShow;
 using CLDBCommon;
 
 /// <summary>

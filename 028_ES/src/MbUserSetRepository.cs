@@ -3,7 +3,7 @@ using System;
 using CLDBCommon;
 
 
-public class  MbUserSet : CLDBCommon.BOItem
+public class  MbUserSet : BOItem
 {
     private int _UserId;
     private int _UserId_0;
@@ -32,13 +32,13 @@ public class  MbUserSet : CLDBCommon.BOItem
         this.ExistsInDB = true;
     }
 }
-public class MbUserSetRepository : CLDBCommon.BOSet
+public class MbUserSetRepository : BOSet
 {
 	protected override void Init_()
     {
         MainTable.SetTableName("ES_MbUserSet", "", "");
-        MainTable.AddField("UserId", CLDBCommon.ESDataTypes.FInt, "", "", 0, true, CLDBCommon.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-        MainTable.AddField("DeskSet", CLDBCommon.ESDataTypes.FString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+        MainTable.AddField("UserId", CLDBCommon.ESDataTypes.FInt, "", "", 0, true, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+        MainTable.AddField("DeskSet", CLDBCommon.ESDataTypes.FString, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
     }
     // constructor
     public MbUserSetRepository()
@@ -46,7 +46,7 @@ public class MbUserSetRepository : CLDBCommon.BOSet
         Init_();
     }
 
-    public MbUserSetRepository(CLDBCommon.CESTypeConnState argCnnT)
+    public MbUserSetRepository(CESTypeConnState argCnnT)
         : this()
     {
         Connect(argCnnT, "", "");

@@ -563,7 +563,7 @@ public static class Pubfunc
         }
     }
 
-    public static String getNodeAttr(String xml, String attrName, String dftValue)
+    public static String getNodeAttr(String xml, String attrName, String dftValue = "")
     {
         // Empty xml returns "", not dftValue.
         if (String.IsNullOrEmpty(xml))
@@ -585,7 +585,7 @@ public static class Pubfunc
     /// <param name="attrName"></param>
     /// <param name="dftValue"></param>
     /// <returns></returns>
-    public static String getNodeAttr(System.Xml.XmlNode node, String attrName, String dftValue)
+    public static String getNodeAttr(System.Xml.XmlNode node, String attrName, String dftValue = "")
     {
         // The cast throws if the node is not an element, for example a text node.
         return getNodeAttr((System.Xml.XmlElement)node, attrName, dftValue);

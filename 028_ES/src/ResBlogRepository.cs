@@ -1,6 +1,6 @@
 using CLDBCommon;
 
-public enum BlogType { Web = 1, Function, Template, NewsPaper }
+public enum BlogType { InnerLink = 0, Web = 1, Outerlink = 1, Function, Template, NewsPaper }
 public class ResBlog : BOItem
 {
     internal int _ResId_0;

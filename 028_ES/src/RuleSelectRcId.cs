@@ -59,7 +59,7 @@ public class cRuleSelectRcId : cRuleBase
             _getSql(ref strSql, bHasCaseVarCol);
 
             XmlElement oSpec = null;
-            oSpec = this.anu.CreateElement("spec");
+            oSpec = this.m_xmllUtil.CreateElement("spec");
 			oSpec.SetAttribute("usedb", "1");
 			oSpec.SetAttribute("sql", strSql);
 

@@ -92,9 +92,9 @@ public class StdBase : BOItem
         strV2 = Pubfunc.getNodeAttr(selectedNode, "v2", "");
 
         // 如果是日期型 并且 是动态日期
-        if ((CESEnum_BaseType)StdFunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeDate && StdFunc.ToInt(item_date) != (int)CesEnum_FilterDateType.CesUserDefined)
+        if ((CESEnum_BaseType)Pubfunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeDate && Pubfunc.ToInt(item_date) != (int)CesEnum_FilterDateType.CesUserDefined)
         {
-            p73AD_TransDateType2RealDate(strFldName, strOpCode, (CesEnum_FilterDateType)StdFunc.ToInt(item_date), ref cfgParam, ref strCond, sysDate);
+            p73AD_TransDateType2RealDate(strFldName, strOpCode, (CesEnum_FilterDateType)Pubfunc.ToInt(item_date), ref cfgParam, ref strCond, sysDate);
 
             return strCond;
         }
@@ -103,11 +103,11 @@ public class StdBase : BOItem
         string myParam = "";
         string myValue = "";
 
-        switch ((CESEnum_CompOp)StdFunc.ToInt(strOp))
+        switch ((CESEnum_CompOp)Pubfunc.ToInt(strOp))
         {
             case CESEnum_CompOp.opBetween:
 
-                strFldName = p3180_TransDataFmt(((CESEnum_BaseType)StdFunc.ToInt(strBaseType)), strFldName, dbType);
+                strFldName = p3180_TransDataFmt(((CESEnum_BaseType)Pubfunc.ToInt(strBaseType)), strFldName, dbType);
 
 
                 // Between takes two placeholders. With cfgParam.count = 4 they are <@COND_5> for
@@ -119,16 +119,16 @@ public class StdBase : BOItem
 
                 strCond = " (" + strFldName + " >= " + myParam + " and " + strFldName + " <= " + myValue + ")";
 
-                DBHelper.SetCol(ref cfgParam, myParam, strV1, DBHelper.BaseType2DataType((CESEnum_BaseType)StdFunc.ToInt(strBaseType), 0, 0),
+                DBHelper.SetCol(ref cfgParam, myParam, strV1, DBHelper.BaseType2DataType((CESEnum_BaseType)Pubfunc.ToInt(strBaseType), 0, 0),
                     false, null, false, -1);
 
-                DBHelper.SetCol(ref cfgParam, myValue, strV2, DBHelper.BaseType2DataType((CESEnum_BaseType)StdFunc.ToInt(strBaseType), 0, 0),
+                DBHelper.SetCol(ref cfgParam, myValue, strV2, DBHelper.BaseType2DataType((CESEnum_BaseType)Pubfunc.ToInt(strBaseType), 0, 0),
                     false, null, false, -1);
 
                 break;
             case CESEnum_CompOp.opNotNull:
                 //select * from tablename where fieldname is not null
-                if ((CESEnum_BaseType)StdFunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeString)
+                if ((CESEnum_BaseType)Pubfunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeString)
                 {
                     strCond = " (" + strFldName + " is not null and " + strFldName + " <> '')";
                 }
@@ -140,7 +140,7 @@ public class StdBase : BOItem
                 break;
             case CESEnum_CompOp.opNull:
                 //select * from tablename where fieldname is null 
-                if ((CESEnum_BaseType)StdFunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeString)
+                if ((CESEnum_BaseType)Pubfunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeString)
                 {
                     strCond = " (" + strFldName + " is null or " + strFldName + " = '')";
                 }
@@ -160,9 +160,9 @@ public class StdBase : BOItem
 
                 // The field is wrapped in the DBMS null function, so NULL rows compare as 0 or ''
                 // and are not dropped silently.
-                strFldName = p3180_TransDataFmt(((CESEnum_BaseType)StdFunc.ToInt(strBaseType)), strFldName, dbType);
+                strFldName = p3180_TransDataFmt(((CESEnum_BaseType)Pubfunc.ToInt(strBaseType)), strFldName, dbType);
 
-                strOpCode = p5C21_CompOpCode((CESEnum_CompOp)StdFunc.ToInt(strOp), strOpCode);
+                strOpCode = p5C21_CompOpCode((CESEnum_CompOp)Pubfunc.ToInt(strOp), strOpCode);
 
                 myPos = myPos + 1;
 
@@ -172,14 +172,14 @@ public class StdBase : BOItem
                 {
                     strV1 = strV1.Substring(1, strV1.Length - 2);
 
-                    if ((CESEnum_CompOp)StdFunc.ToInt(strOp) == CESEnum_CompOp.opLike && strV1.Substring(0, 1) != "%" && strV1.Substring(strV1.Length - 1) != "%")
+                    if ((CESEnum_CompOp)Pubfunc.ToInt(strOp) == CESEnum_CompOp.opLike && strV1.Substring(0, 1) != "%" && strV1.Substring(strV1.Length - 1) != "%")
                     {
                         strV1 = "%" + strV1 + "%";
                     }
 
                     strCond = " (" + strFldName + " " + strOpCode + " " + myParam + ")";
 
-                    DBHelper.SetCol(ref cfgParam, myParam, strV1, DBHelper.ConvertExpType2DataType((CESEnum_BaseType)StdFunc.ToInt(strBaseType)),
+                    DBHelper.SetCol(ref cfgParam, myParam, strV1, DBHelper.ConvertExpType2DataType((CESEnum_BaseType)Pubfunc.ToInt(strBaseType)),
                                 false, strOpCode, false, -1);
                 }
 
@@ -209,7 +209,7 @@ public class StdBase : BOItem
                     }
                     strCond = strCond + " (" + strFldName + " " + strOpCode + " " + myParam + ") ";
 
-                    DBHelper.SetCol(ref cfgParam, myParam, tmp, DBHelper.ConvertExpType2DataType((CESEnum_BaseType)StdFunc.ToInt(strBaseType)),
+                    DBHelper.SetCol(ref cfgParam, myParam, tmp, DBHelper.ConvertExpType2DataType((CESEnum_BaseType)Pubfunc.ToInt(strBaseType)),
                                 false, strOpCode, false, -1);
                 }
                 strCond = strCond + ")";

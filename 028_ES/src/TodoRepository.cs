@@ -1,34 +1,33 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using ESBarcode;
 
 /// <summary>
 /// Read-only repository over the ES_v_Todo view. Each row is one work item assigned to one user, so
 /// a shared item appears once per assignee.
 /// </summary>
-public class TodoRepository : ESCore.BOSet
+public class TodoRepository : BOSet
 {
     protected override void Init_()
     {
         MainTable.SetTableName("ES_v_Todo", "", "", "", "");
-        MainTable.AddField("RcId", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("WiId", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("PiId", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("TaskId", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("WiType", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("WiDesc", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("State", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("DlDate", ESDataTypes.eDateTime, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("UserId", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("RtId", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("CreDate", ESDataTypes.eDateTime, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("UserLogin", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("UserName", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("PrevWiId", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("RtName", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("TaskName", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("ifReadOnly", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
+        MainTable.AddField("RcId", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("WiId", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("PiId", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("TaskId", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("WiType", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("WiDesc", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("State", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("DlDate", ESDataTypes.eDateTime, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("UserId", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("RtId", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("CreDate", ESDataTypes.eDateTime, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("UserLogin", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("UserName", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("PrevWiId", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("RtName", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("TaskName", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("ifReadOnly", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
     }
 
     public TodoRepository() : base()
@@ -40,7 +39,7 @@ public class TodoRepository : ESCore.BOSet
     /// 创建待办事项对象
     /// </summary>
     /// <param name="pCESTypeConnState"></param>
-    public TodoRepository(ESCore.CESTypeConnState pCESTypeConnState)
+    public TodoRepository(CESTypeConnState pCESTypeConnState)
         : this()
     {
         // Runs after this(), so Init_ has declared the fields before the connection is attached.
@@ -264,13 +263,13 @@ public class TodoRepository : ESCore.BOSet
         if (GetOne(false, "", "", true, false))
         {
             if (MainTable.RecordNum == 0)
-                SetErr(string.Format("待办事项 {0} 不存在，可能它已经被其他人办理过了。", wiId), ESCore.CESEnum_ErrType.Customed);
+                SetErr(string.Format("待办事项 {0} 不存在，可能它已经被其他人办理过了。", wiId), CESEnum_ErrType.Customed);
             else
                 todoItem = GetItemFromRs();
         }
         else
         {
-            SetErr(string.Format("待办事项 {0} 不存在，可能它已经被办理过了。", wiId), ESCore.CESEnum_ErrType.Customed);
+            SetErr(string.Format("待办事项 {0} 不存在，可能它已经被办理过了。", wiId), CESEnum_ErrType.Customed);
         }
 
         return todoItem;

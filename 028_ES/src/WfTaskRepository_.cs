@@ -26,7 +26,7 @@ public class WfTask
     public bool CanBatchDealWi { get => _batchDealWi; set => _batchDealWi = value; }
 }
 
-public class WfTaskRepository : ESCore.BOSet
+public class WfTaskRepository : BOSet
 {
     protected override void Init_()
     {
@@ -34,15 +34,15 @@ public class WfTaskRepository : ESCore.BOSet
 
         // Column names differ from WfTask property names: tId maps to TaskId and tName maps to
         // TaskName.
-        MainTable.AddField("rtId", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("rtName", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("tId", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("tName", ESDataTypes.eString, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("TType", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("DelFlag", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("CanReturn", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("SaveRetData", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
-        MainTable.AddField("CanBatchDealWi", ESDataTypes.eInt, "", "", 0, false, ESCore.CESEnum_SysId.none, false, "");
+        MainTable.AddField("rtId", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("rtName", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("tId", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("tName", ESDataTypes.eString, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("TType", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("DelFlag", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("CanReturn", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("SaveRetData", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("CanBatchDealWi", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
     }
 
     public WfTaskRepository() : base()
@@ -50,7 +50,7 @@ public class WfTaskRepository : ESCore.BOSet
         Init_();
     }
 
-    public WfTaskRepository(ESCore.CESTypeConnState pCESTypeConnState) : this()
+    public WfTaskRepository(CESTypeConnState pCESTypeConnState) : this()
     {
         Connect(pCESTypeConnState);
     }

@@ -7,18 +7,7 @@ using System.Xml.Serialization;
 
 
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Globalize;
-using ESBasic.Helpers;
-using ESBasic.Loggers;
-using ESBasic.Geometry;
 using ESBasic.ObjectManagement;
-using ESBasic.Runtime;
-using ESBasic.CodeDom;
-using ESBasic.Char;
-using ESBasic.Caching;
-using ESBasic.Authenticating;
-using ESBasic.Threading;
 using CLDBCommon;
 
 #region cWfLink

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using CLESEnum;
 
 /// <summary>    
 /// 数据库表ES_WxApp对应的扩展类。    

@@ -6,9 +6,7 @@ using System.Data;
 using System.Runtime;
 using System.DirectoryServices;
 
-using CESMDXLib;
 using CLDBCommon;
-using ESCBScript;
 using ClESRule;
 
 /// <summary>
@@ -261,13 +259,13 @@ public class WxMpReplyRepository : BOSet
         Init_();
     }
 
-    public WxMpReplyRepository(CESDBWrapperLib.CESTypeConnState st)
+    public WxMpReplyRepository(CESTypeConnState st)
         : this()
     {
         Connect(st);
     }
 
-    public void Connect(CESDBWrapperLib.CESTypeConnState st)
+    public void Connect(CESTypeConnState st)
     {
         Connect(st, "", "");
     }

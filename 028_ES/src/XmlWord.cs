@@ -9,13 +9,9 @@ using System.IO;
 using System.Reflection;
 using ICSharpCode.SharpZipLib.Zip;
 using System.Data;
-using ClORACLE;
 using ESBasic;
 using System.Drawing;
 using System.Xml.XPath;
-using ESBasic.Help;
-using ESBasic.Security;
-using ESBarcode;
 
 /// <summary>
 /// Word 2007及以上格式的操作类

@@ -326,9 +326,9 @@ public class ESTmpWord : cBO
         ObjType = CESEnum_objType.objWord;
         OpType = CESEnum_opType.opOperator;
     }
-    internal override void fromDesc2Spec()
+    internal override void __n280381b4c8703632d91e387f()
     {
-        base.fromDesc2Spec();
+        base.__n280381b4c8703632d91e387f();
         // Keeps a copy of the bound form id after converting descriptions to specs.
         RtId_0=RtId;
     }

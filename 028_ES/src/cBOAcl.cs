@@ -71,6 +71,8 @@ public class cBOAci
 
     #region 内部属性
     internal int Row { get; set; }
+    // The object (template) that the entry grants on.
+    internal int ObjId;
     #endregion
 }
 

@@ -11,11 +11,7 @@ using System.Xml.Serialization;
 using System.Collections;
 using Newtonsoft.Json;
 using System.Text;
-using spire;
 using System.Web;
-using ESCore.FillStd;
-using ESBarcode;
-using IESConstDef;
 
 /// <summary>
 /// Repository over two sub-tables: one ES_Banner row per banner and many ES_BannerItem rows keyed
@@ -337,7 +333,7 @@ public class cESBannerRepo : cBORepo
     {
         banner.BaseObj.Name = banner.BannerName;
         banner.BaseObj.ObjType = CLDBCommon.CESEnum_objType.objBanner;
-        banner.BaseObj.OpType = CLDBCommon.CESEnum_opType.opDisplay;
+        banner.BaseObj.OpType = CESEnum_opType.opDisplay;
         banner.OrdNo = this.MaxOrd() + 1;
         int ii = this.MaxItemOrd();
         foreach (cESBannerItem  item in banner. Items)
@@ -387,7 +383,7 @@ public class cESBannerRepo : cBORepo
         banner.BaseObj.ObjId = banner.BannerId;
         banner.BaseObj.Name = banner.BannerName;
         banner.BaseObj.ObjType = CLDBCommon.CESEnum_objType.objBanner;
-        banner.BaseObj.OpType = CLDBCommon.CESEnum_opType.opDisplay;
+        banner.BaseObj.OpType = CESEnum_opType.opDisplay;
         {
             int ii = this.MaxItemOrd();
             for (int i = 0;i <banner.Items.Count;i++) {

@@ -6,13 +6,6 @@ using System.Data;
 using System.Xml;
 using System.Collections.Generic;
 using CLDBCommon;
-using CLDBCommon.nfs;
-using CLDBCommon.nfs.rs;
-using ESRule;
-using ESBarcode;
-using Aldevia.CLBase;
-using Aldevia.CLBase.By;
-using Aldevia.CLBase.Ps;
 using Newtonsoft.Json.Linq;
 
 //列表服务仓库 cESDbQueryRepo
@@ -558,7 +551,7 @@ public class cESDbQueryRepo : BaseDBOperator
             dtNameByShowStyle = "";
             for (i = 0; i < ws.Count; i++)
             {
-                if (ws.Item(i).Style == ESRule.CESEnum_TabStyle.simple)
+                if (ws.Item(i).Style == CESEnum_TabStyle.simple)
                 {
                     dtNameByShowStyle = ws.Item(i).Name;
                     break;

@@ -16,7 +16,7 @@ public partial class cESM : BaseDBOperator {
 		// The temporary repository is filled from the union ID before the merge templates are
 		// resolved.
 		dbTmp1.Connect(m_oConnState, "", "");
-		dbTmp1.bdv(yn, sUnionId_);
+		dbTmp1.PrepareLocalTemplate(yn, sUnionId_);
 		ada();
 		abt();
 		yn.dgs();
@@ -63,8 +63,8 @@ public partial class cESM : BaseDBOperator {
 		BOTable btbs = null;
 		// After merging, the stored rows of the union's own templates are deleted.
 		foreach (ESRtTable rtt in yq) {
-			btbs = rtt.crg();
-			btbs.Connect(zl);
+			btbs = rtt.GetBOTable();
+			btbs.Connect(localDba);
 			btbs.Delete(true, 0, -1);
 		}
 	}
@@ -223,7 +223,7 @@ public partial class cESM : BaseDBOperator {
 	public IESRecordset getRefInfo(string objIds, bool bTab) {
 		try {
 			this.ClearErr();
-			cx oCz = new cx();
+			ESDataRef oCz = new ESDataRef();
 			return oCz.cfa(m_oDba, objIds, bTab);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.getRefInfo: " + e.Message, CESEnum_ErrType.Customed, "");
@@ -239,7 +239,7 @@ public partial class cESM : BaseDBOperator {
 	public IESRecordset getRefInfo2(bool getNoRef = false) {
 		try {
 			this.ClearErr();
-			cx oCz = new cx();
+			ESDataRef oCz = new ESDataRef();
 			if (getNoRef) {
 				return oCz.cfc(m_oDba);
 			}
@@ -585,7 +585,7 @@ public partial class cESM : BaseDBOperator {
 										// values are turned into a string by adding seconds to
 										// 1899-12-30, so -1.5 gives 1899-12-28 12:00; non-negative
 										// values use FromOADate.
-										if (fld.hlk.BaseType == CESEnum_BaseType.esBaseTypeDate && cell is double) {
+										if (fld.DBField.BaseType == CESEnum_BaseType.esBaseTypeDate && cell is double) {
 											if ((double)cell < 0) {
 												cell = new DateTime(1899, 12, 30, 0, 0, 0).AddSeconds((double)cell * 24 * 3600).ToString();
 											} else {

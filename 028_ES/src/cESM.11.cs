@@ -6,6 +6,7 @@ using Newtonsoft.Json;
 
 public partial class cESM : BaseDBOperator
 {
+    private string SQLString = "";
     #region 工作移交相关代码
 
     /// <summary>
@@ -522,7 +523,7 @@ public partial class cESM : BaseDBOperator
     {
         refreshTmpTable(rtId, checkVersion);
         ESRtTableRepo repo = new ESRtTableRepo();
-        ESRtTables tables = repo.GetAll_Local(rtId, zl, CESEnum_TabStyle.unknown, false, false, false);
+        ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, false, false);
         // A null table list is raised as an error rather than treated as an empty form.
         if (tables == null)
         {
@@ -530,7 +531,7 @@ public partial class cESM : BaseDBOperator
         }
         foreach (ESRtTable table in tables)
         {
-            repo.ctr(table, zl);
+            repo.ctr(table, localDba);
         }
     }
 
@@ -683,7 +684,7 @@ public partial class cESM : BaseDBOperator
         string id = Pubfunc.GetRndName();
         cTmpRepo repo = new cTmpRepo();
         repo.Connect(m_oConnState, "", "");
-        repo.bdv(yn, rtId);
+        repo.PrepareLocalTemplate(yn, rtId);
         PrepareQueueData(id, rtId, rcId, wiId, wftId);
 
         string retm = "";
@@ -696,8 +697,8 @@ public partial class cESM : BaseDBOperator
 
     private void PrepareQueueData(string id, string rtId, string rcId, string wiId, int wftId)
     {
-        // The steps run in this order and end with a commit of zl. A failed commit is raised with
-        // zl's own description.
+        // The steps run in this order and end with a commit of localDba. A failed commit is raised with
+        // localDba's own description.
         aba(rtId, 1, wftId, false);
         yn.dgs();
 
@@ -706,9 +707,9 @@ public partial class cESM : BaseDBOperator
         zj.Db2Local_(CESEnum_PicOrLink.ePic, id, rcId, "", "", false, false);
         zj.Db2Local_(CESEnum_PicOrLink.eLink, id, rcId, "", "", false, false);
 
-        if (!this.zl.CommitTrans())
+        if (!this.localDba.CommitTrans())
         {
-            ThrowError(this.zl.errDescription);
+            ThrowError(this.localDba.errDescription);
         }
     }
 

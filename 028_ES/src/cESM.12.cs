@@ -5,19 +5,12 @@ using System.Data;
 using System.Collections;
 using System.Collections.Generic;
 using System.Net.Mail;
-using ESBase.Security;
 using CLDBCommon;
-using ESBase.Functions;
 using ESBasic;
 using ICSharpCode.SharpZipLib.Zip;
-using ESBarcode.Barcode;
-using ESBasic.Security;
-using ESBasic.Json;
 using System.Linq;
-using ESBasic.Geometry;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
-using ESBase.Consts;
 using NPOI.XSSF.UserModel;
 using SpireHelper;
 
@@ -181,7 +174,7 @@ public partial class cESM : BaseDBOperator
                 // Restored immediately, so only GetAutoStdId sees rtts through yq.
                 this.yq = save1;
                 BOTable picTable = this.yn.dhr("case_pic", true);
-                picTable.Connect(this.zl);
+                picTable.Connect(this.localDba);
                 foreach (ESRtTable rtt in rtts)
                 {
                     // The key is "T", the table id, "|" and the numeric style; for example, table
@@ -193,7 +186,7 @@ public partial class cESM : BaseDBOperator
                         // 1.
                         int rn = 0;
                         BOTable rcTable = rtt.CreateBOWithStruct();
-                        rcTable.Connect(this.zl);
+                        rcTable.Connect(this.localDba);
                         foreach (DataRow dr in dt.Rows)
                         {
                             rcTable.SetFldValue("kk", kk, rn);
@@ -265,7 +258,7 @@ public partial class cESM : BaseDBOperator
                     {
                         //简单格式为空的时候，也插入空记录
                         BOTable rcTable = rtt.CreateBOWithStruct();
-                        rcTable.Connect(this.zl);
+                        rcTable.Connect(this.localDba);
                         rcTable.SetFldValue("kk", kk, 0);
                         rcTable.SetFldValue("rn", 1, 0);
                         // A simple-style table always gets one row with rn 1, even without data;

@@ -13,9 +13,7 @@ using System.Xml;
 
 using CLDBCommon;
 using ClESNfs;
-using WebsvParms;
 
-using ESBarcode;
 using ICSharpCode.SharpZipLib.Zip;
 
 public partial class cESM: BaseDBOperator
@@ -257,7 +255,7 @@ public partial class cESM: BaseDBOperator
         {
             ESRtTable srt = rts.ItemById(rttId);
             BOTable table = srt.GetTable();
-            table.JoinTrans(this.zl);
+            table.JoinTrans(this.localDba);
             table.SetFilter("kk", kk);
             //刷新重复的老记录
             table.SetFilter("rn", rn, "<>");
@@ -266,11 +264,11 @@ public partial class cESM: BaseDBOperator
                 ThrowError(table.ErrInfo);
             }
         }
-        // The delete and the copied data are committed together on zl. If the commit fails, an
+        // The delete and the copied data are committed together on localDba. If the commit fails, an
         // error is thrown.
-        if (!this.zl.CommitTrans())
+        if (!this.localDba.CommitTrans())
         {
-            ThrowError(this.zl.errDescription);
+            ThrowError(this.localDba.errDescription);
         }
     }
 
@@ -286,7 +284,7 @@ public partial class cESM: BaseDBOperator
         this.localDb.dhg(rtId, ref isHis);
 
         ESRtTableRepo oRtRepo = new ESRtTableRepo();
-        ESRtTables rts = oRtRepo.GetAll_Local(rtId, this.zl, CESEnum_TabStyle.unknown, false, false, false);
+        ESRtTables rts = oRtRepo.GetAll_Local(rtId, this.localDba, CESEnum_TabStyle.unknown, false, false, false);
         if (rts == null)
         {
             ThrowError(oRtRepo.ErrInfo);
@@ -295,7 +293,7 @@ public partial class cESM: BaseDBOperator
         //取工作流任务中的下级附属单元id
         int slrtId = 0;
         cWorkflowRepo oWIRepo = new cWorkflowRepo();
-        oWIRepo.Connect(this.zl);
+        oWIRepo.Connect(this.localDba);
         bool bWin = oWIRepo.HasWorkflow(rtId, true);
         if (bWin)
         {
@@ -811,7 +809,7 @@ public class cESMapNode : BOItem
     /// orgNodeId keeps the id as loaded, so a later change of NodeId can be compared against the
     /// stored one.
     /// </summary>
-    internal override void AcceptLoaded()
+    internal override void __n280381b4c8703632d91e387f()
     {
         orgNodeId = NodeId;
         ExistsInDB = true;
@@ -852,7 +850,7 @@ public class cESLine : BOItem
     internal int orgMapId;
     public int MapId;
 
-    internal override void AcceptLoaded()
+    internal override void __n280381b4c8703632d91e387f()
     {
         orgMapId = MapId;
         ExistsInDB = true;
@@ -887,7 +885,7 @@ public class cESMap : BOItem
     /// When a map is loaded, the original ids of its nodes are also reset, because nodes loaded as
     /// part of a map may not get their own AcceptLoaded call.
     /// </summary>
-    internal override void AcceptLoaded()
+    internal override void __n280381b4c8703632d91e387f()
     {
         orgMapId = MapId;
         ExistsInDB = true;

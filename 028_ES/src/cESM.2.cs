@@ -11,7 +11,7 @@ public partial class cESM : BaseDBOperator {
         {
             //查询
             BOTable rfs = yn.dhr("", true);
-            rfs.Connect(zl);
+            rfs.Connect(localDba);
             rfs.SetFilter("TId", tId, "=", null, false);
             rfs.SetFilter("Hidden", 1, "=", null, false);
             if (!rfs.GetList(false, "RtfId", "", false, 0, false))
@@ -87,7 +87,7 @@ public partial class cESM : BaseDBOperator {
             string c2 = "";
             object sysVal_val = null;
             BOTable tab = new BOTable();
-            tab.Connect(zl);
+            tab.Connect(localDba);
             cy item;
             ESRtTable rt;
             ESRtField fld;
@@ -152,7 +152,7 @@ public partial class cESM : BaseDBOperator {
         private List<cy> abm(string rtId, string rtfIds, bool extended = false)
         {
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
-            rtfRepo.Connect(zl);
+            rtfRepo.Connect(localDba);
             return rtfRepo.cpc(rtId, rtfIds, extended);
         }
         /// <summary>
@@ -476,7 +476,7 @@ public partial class cESM : BaseDBOperator {
                 if (bLocalDBExisted)
                     yn.dhl(rtId, iIneedState, bLocalDBExisted);
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
-                rtTableRepo.Connect(zl);
+                rtTableRepo.Connect(localDba);
                 CESType_FilterRtTable filter = new CESType_FilterRtTable();
                 filter.CreatedOnly = true;
                 filter.ExcludeHidden = excludeHidden;
@@ -562,7 +562,7 @@ public partial class cESM : BaseDBOperator {
                 bool bLocalDBExisted = false;
                 if (!yn.dhh(rtId, ref bLocalDBExisted)) { return false; }
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
-                rtTableRepo.Connect(zl);
+                rtTableRepo.Connect(localDba);
                 CESType_FilterRtTable filter = new CESType_FilterRtTable();
                 filter.CreatedOnly = true;
                 filter.ExcludeHidden = true;
@@ -650,7 +650,7 @@ public partial class cESM : BaseDBOperator {
         public bool GetFldIdNextWftActor(int wftId, ref string rtfIds)
         {
             cWorkflowRepo wftrepo = new cWorkflowRepo();
-            wftrepo.Connect(zl);
+            wftrepo.Connect(localDba);
 
             return wftrepo.hga(wftId, ref rtfIds);
         }

@@ -371,7 +371,7 @@ public partial class cESM : BaseDBOperator
         if (!string.IsNullOrEmpty(attRtfIds))
         {
             ESRtFieldRepo eSRtFieldRepo = new ESRtFieldRepo();
-            eSRtFieldRepo.Connect(this.zl);
+            eSRtFieldRepo.Connect(this.localDba);
             attRtFields = eSRtFieldRepo.coo(attRtfIds);
         }
         int rowCount = rs.rowCount;

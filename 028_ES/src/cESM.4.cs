@@ -2,13 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using CLDBCommon;
-using CyrebexSvc;
-using TabularExpressionLib;
 using System.Diagnostics.CodeAnalysis;
 using System.IO;
 using System.Runtime.InteropServices;
-using Interop;
-using Interop.CoESDBWrapperLib_x64;
 using System.Xml.Serialization;
 using System.Web;
 using System.Web.Mail;
@@ -18,15 +14,11 @@ using NPOI.XSSF.UserModel;
 using NPOI.XSSF;
 using NPOI.HSSF;
 using NPOI;
-using ClESNfs_x64;
 using Newtonsoft.Json;
-using CliESBarCodeWorking;
 using Spire.Xls;
-using NBdTKHBjcNWlwTvKQNDbyIielwNF;
 using NPOI.OpenXmlFormats.Dml;
 using NPOI.SS.UserModel;
 using NPOI.SS.UserModel.Helpers;
-using ClESJsEngine;
 public partial class cESM : BaseDBOperator
 {
     #region - 内部函数 -
@@ -67,7 +59,7 @@ public partial class cESM : BaseDBOperator
         }
         ESWebApiRepo eswar = new ESWebApiRepo();
         eswar.Connect(this.st, "", "");
-        eswar.dfa(esWa, zl);
+        eswar.dfa(esWa, localDba);
 
         //根据不同的查询填报方式，生成获取时需要的kk值
         Dictionary<string, cESM.bf> tbIds = new Dictionary<string, cESM.bf>();
@@ -81,7 +73,7 @@ public partial class cESM : BaseDBOperator
         {
             if (isReq)
             {
-                if (!eswar.dex("", esWa, zl, ref reqContent, ref respContent, ref headers))
+                if (!eswar.dex("", esWa, localDba, ref reqContent, ref respContent, ref headers))
                 {
                     ThrowError(eswar.ErrInfo);
                 }
@@ -98,7 +90,7 @@ public partial class cESM : BaseDBOperator
         foreach (cESM.bf ef in tbIds.Values)
         {
             lastKk = ef.afz;
-            if (!eswar.dex(lastKk, esWa, zl, ref reqContent, ref respContent, ref headers))
+            if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
             {
                 ThrowError(eswar.ErrInfo);
             }
@@ -112,7 +104,7 @@ public partial class cESM : BaseDBOperator
                     // Headers are cleared before the rebuild so the second dex call produces them
                     // afresh instead of reusing the ones from the first call.
                     headers = null;
-                    if (!eswar.dex(lastKk, esWa, zl, ref reqContent, ref respContent, ref headers))
+                    if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
                     {
                         ThrowError(eswar.ErrInfo);
                     }
@@ -214,7 +206,7 @@ public partial class cESM : BaseDBOperator
                     if (cols.ContainsKey(k))
                     {
                         sql_where = string.Format(sql_srcCol, cols[k], k, lastKk);
-                        rs = this.zl.ExecQuery(sql_where);
+                        rs = this.localDba.ExecQuery(sql_where);
                         if (!rs.eof)
                         {
                             using (rs)
@@ -227,7 +219,7 @@ public partial class cESM : BaseDBOperator
                                     DBHelper.SetColObject(ref ps, rs.get_fieldName(col), rs.get_fields(col), rs.get_fieldType(col), false, null, false, -1);
                                 }
                                 sql_where = string.Format(sql_tartget, keys[k], webApiId, sql_where);
-                                rs_where = this.zl.ExecQuery(sql_where, ps);
+                                rs_where = this.localDba.ExecQuery(sql_where, ps);
                                 if (!rs_where.eof)
                                 {
                                     using (rs_where)
@@ -242,7 +234,7 @@ public partial class cESM : BaseDBOperator
                                         // Only the first reply row that matches is copied into the
                                         // request table row with this kk.
                                         sql_where = string.Format(sql_update, k, targetRow, lastKk);
-                                        this.zl.ExecSql(ref sql_where, ps);
+                                        this.localDba.ExecSql(ref sql_where, ps);
                                         result = true;
                                     }
                                 }
@@ -317,26 +309,26 @@ public partial class cESM : BaseDBOperator
         {
             sql_update = Pubfunc.GetRndName() + keyId.ToString();
             sql = "update " + bt + " set kk='" + sql_update + "'";
-            zl.ExecSql(ref sql);
+            localDba.ExecSql(ref sql);
             keys.Add("1", sql_update);
         }
         else if (isSimple)
         {
             // When all fields are body fields each row is its own group.
             sql = "update @t set kk=_ROWID_".Replace("@t", bt);
-            zl.ExecSql(ref sql);
+            localDba.ExecSql(ref sql);
         }
         else
         {
             // Rows with equal body values get the smallest rowid among them as kk, so duplicates
             // share one group.
             sql = "update @t set kk=(select min(_ROWID_) from @t s1 where @jo)".Replace("@jo", join_t1t2).Replace("@t", bt);
-            zl.ExecSql(ref sql);
+            localDba.ExecSql(ref sql);
         }
 
         sql = "select kk as a,_ROWID_ as b";
         sql += " from " + bt;
-        IESRecordset rs2 = zl.ExecQuery(sql);
+        IESRecordset rs2 = localDba.ExecQuery(sql);
         using (rs2)
         {
             string kk;
@@ -368,7 +360,7 @@ public partial class cESM : BaseDBOperator
                 // The raw kk is overwritten with the generated name so the insert below carries
                 // the same key that tbIds hands to the requests.
                 sql = "update " + bt + " set kk='" + sql_update + "' where rowid=" + rs2.get_fieldsInt(1);//rowid:1,kk:0
-                zl.ExecSql(ref sql);
+                localDba.ExecSql(ref sql);
                 rs2.MoveNext();
             }
             //填入Table值
@@ -388,7 +380,7 @@ public partial class cESM : BaseDBOperator
                 {
                     sql += " select distinct " + tabFlds[webApiTxid] + " from " + bt + " order by rcId, _ROWID_";
                 }
-                zl.ExecSql(ref sql);
+                localDba.ExecSql(ref sql);
             }
         }
     }
@@ -402,7 +394,7 @@ public partial class cESM : BaseDBOperator
         try
         {
             string sql = string.Format("select path from case_pic where kk='{0}' and name='{1}' limit 1", (cjId ?? "").Replace("'", "''"), (name ?? "").Replace("'", "''"));
-            IESRecordset rs = zl.ExecQuery(sql);
+            IESRecordset rs = localDba.ExecQuery(sql);
             using (rs)
             {
                 if (!rs.eof)
@@ -449,14 +441,14 @@ public partial class cESM : BaseDBOperator
         }
         sql += " and path is not null limit 1";
         cESParams ps = new cESParams();
-        zl.ExecSql(ref sql, ps);
+        localDba.ExecSql(ref sql, ps);
         // The commit follows the copy at once because these temporary rows are cleared at any
         // time.
-        zl.CommitTrans(); // 临时数据，随时清空，需要立即提交
+        localDba.CommitTrans(); // 临时数据，随时清空，需要立即提交
         string tableName = eType == CESEnum_PicOrLink.ePic ? "case_pic" : "case_link";
         sql = "select count(*) from {0} where kk='{1}'";
         sql = string.Format(sql, tableName, cjId);
-        IESRecordset rs = zl.ExecQuery(sql, ps);
+        IESRecordset rs = localDba.ExecQuery(sql, ps);
         using (rs)
         {
             // A zero count means no source row with a non-null path existed under rcId.
@@ -471,8 +463,8 @@ public partial class cESM : BaseDBOperator
             }
             sql = "delete from {0} where kk='{1}'";
             sql = string.Format(sql, tableName, cjId);
-            zl.ExecSql(ref sql, ps);
-            zl.CommitTrans(); // 临时数据，随时清空，需要立即提交
+            localDba.ExecSql(ref sql, ps);
+            localDba.CommitTrans(); // 临时数据，随时清空，需要立即提交
         }
     }
     /// <summary>
@@ -525,7 +517,7 @@ public partial class cESM : BaseDBOperator
         if (!zc.ContainsKey(tableName))
         {
             tab = yn.dhd(tableName, rs);
-            tab.JoinTrans(zl);
+            tab.JoinTrans(localDba);
             tab.AddField("kk", CLDBCommon.ESDataTypes.esdtText, "", "");
             tab.AddField("RcId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, true);
             if (!tab.Create(true, -1))
@@ -542,7 +534,7 @@ public partial class cESM : BaseDBOperator
         if (!rs.eof)
         {
             //新增数据
-            LocalDB.RsToLocalDB(rs, tableName, zl);
+            LocalDB.RsToLocalDB(rs, tableName, localDba);
         }
         return tab;
     }
@@ -624,18 +616,18 @@ public partial class cESM : BaseDBOperator
         {
             sql_update = Pubfunc.GetRndName() + keyId.ToString();
             sql = "update " + tableName + " set kk='" + sql_update + "'";
-            zl.ExecSql(ref sql);
+            localDba.ExecSql(ref sql);
             keys.Add("1", sql_update);
         }
         else if (isSimple)
         {
             sql = "update @t set kk=_ROWID_".Replace("@t", tableName);
-            zl.ExecSql(ref sql);
+            localDba.ExecSql(ref sql);
         }
         else
         {
             sql = "update @t set kk=(select min(_ROWID_) from @t s1 where @jo)".Replace("@jo", join_t1t2).Replace("@t", tableName);
-            zl.ExecSql(ref sql);
+            localDba.ExecSql(ref sql);
         }
 
         sql = "select kk as a,_ROWID_ as b";
@@ -645,7 +637,7 @@ public partial class cESM : BaseDBOperator
             sql += "," + fillerId + " as d";
         }
         sql += " from " + tableName;
-        IESRecordset rs2 = zl.ExecQuery(sql);
+        IESRecordset rs2 = localDba.ExecQuery(sql);
         using (rs2)
         {
             string kk;
@@ -692,7 +684,7 @@ public partial class cESM : BaseDBOperator
                     tbIds.Add(sql_update, rtId);
                 }
                 sql = "update " + tableName + " set kk='" + sql_update + "' where rowid=" + rs2.get_fieldsInt(1);//rowid:1,kk:0
-                zl.ExecSql(ref sql);
+                localDba.ExecSql(ref sql);
                 rs2.MoveNext();
             }
             //填入Table值
@@ -710,7 +702,7 @@ public partial class cESM : BaseDBOperator
                 {
                     sql += " select distinct " + tabFlds[rttId] + " from " + tableName + " order by rcId, _ROWID_";
                 }
-                zl.ExecSql(ref sql);
+                localDba.ExecSql(ref sql);
             }
         }
     }

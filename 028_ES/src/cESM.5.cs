@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using CLDBCommon;
-using ClESNfs_x64;
 
     /// <summary>
     /// 表单报告管理器，业务处理对象
@@ -973,9 +972,9 @@ using ClESNfs_x64;
                 }
                 rep.setNotReadPass(ki, rcId);
 
-                // zl is committed on its own, before the work item update and the log entry that
+                // localDba is committed on its own, before the work item update and the log entry that
                 // follow in the main transaction.
-                if (!zl.CommitTrans()) { this.ThrowError(zl.errDescription); }
+                if (!localDba.CommitTrans()) { this.ThrowError(localDba.errDescription); }
 
                  if (ked) {
                     wiRep.JoinTrans(this);

@@ -2,24 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using CLDBCommon;
-using ClES;
-using ClSendMailMsg;
-using ClSendXinXiDuanXin;
-using ESBarcode;
-using ESCas;
-using ESCore3.Base;
-using ESCore3.eNum;
-using ESCore3.Models;
 using ESCore3.Public;
-using ESRule;
-using SniffAPI;
 
 public partial class cESM : BaseDBOperator
 {
     private bool adj(string rtId, string key, ref string file, string option)
     {
         BOTable bOTable = new BOTable();
-        bOTable.Connect(zl);
+        bOTable.Connect(localDba);
         bOTable.SetTableName("ES_TmpProp");
         bOTable.AddField("RtId", ESDataTypes.esString);
         bOTable.AddField("SaveFile", ESDataTypes.esInteger);
@@ -76,8 +66,8 @@ public partial class cESM : BaseDBOperator
 
     private void adl(string kk, ESRtTable pTab, string rcId, string wiId = "", bool isImport = false)
     {
-        BOTable bOTable = pTab.crg();
-        bOTable.JoinTrans(zl);
+        BOTable bOTable = pTab.GetBOTable();
+        bOTable.JoinTrans(localDba);
         bOTable.SetFilter("kk", kk);
         if (!bOTable.Delete())
         {
@@ -170,8 +160,8 @@ public partial class cESM : BaseDBOperator
     private void adm(string kk, ESRtTable pTab, ref bool isNeedSaveXTabRowCol, string rcId, string wiId = "", bool isImport = false, int headMark = 0, bool isDocParaEdit = false)
     {
         bool flag = pTab.Style == CESEnum_TabStyle.cross;
-        BOTable bOTable = pTab.crg(headMark);
-        bOTable.JoinTrans(zl);
+        BOTable bOTable = pTab.GetBOTable(headMark);
+        bOTable.JoinTrans(localDba);
         bOTable.SetFilter("kk", kk);
         if (!bOTable.Delete())
         {
@@ -307,13 +297,13 @@ public partial class cESM : BaseDBOperator
             // with no match are left unchanged because of the exists clause.
             text = "update T{0}_0 set rn=(select rn from T{0}_1 a where kk=? and a.rn0=T{0}_0.rn limit 1) where kk=? and exists(select * from T{0}_1 a where kk=? and a.rn0=T{0}_0.rn)";
             text = string.Format(text, pTab.Id);
-            zl.ExecSql(ref text, paramsObj);
+            localDba.ExecSql(ref text, paramsObj);
         }
         if (isNeedSaveXTabRowCol2)
         {
             text = "update T{0}_0 set cn=(select rn from T{0}_2 a where kk=? and a.rn0=T{0}_0.cn limit 1) where kk=? and exists(select * from T{0}_2 a where kk=? and a.rn0=T{0}_0.cn)";
             text = string.Format(text, pTab.Id);
-            zl.ExecSql(ref text, paramsObj);
+            localDba.ExecSql(ref text, paramsObj);
         }
     }
 
@@ -769,16 +759,16 @@ public partial class cESM : BaseDBOperator
                             case CESEnum_TabStyle.byCol:
                                 adm(kk, item, ref isNeedSaveXTabRowCol, rcId, wiId);
                                 text3 = string.Format("update T{0} set Mark = 1 where kk=?", item.Id);
-                                zl.ExecSql(ref text3, cESParams);
+                                localDba.ExecSql(ref text3, cESParams);
                                 break;
                             case CESEnum_TabStyle.cross:
                                 adn(kk, item, rcId, wiId);
                                 text3 = string.Format("update T{0}_0 set Mark = 1 where kk=?", item.Id);
-                                zl.ExecSql(ref text3, cESParams);
+                                localDba.ExecSql(ref text3, cESParams);
                                 text3 = string.Format("update T{0}_1 set Mark = 1 where kk=?", item.Id);
-                                zl.ExecSql(ref text3, cESParams);
+                                localDba.ExecSql(ref text3, cESParams);
                                 text3 = string.Format("update T{0}_2 set Mark = 1 where kk=?", item.Id);
-                                zl.ExecSql(ref text3, cESParams);
+                                localDba.ExecSql(ref text3, cESParams);
                                 break;
                         }
                     }

@@ -5,7 +5,6 @@ using System.Linq;
 using ClESRule;
 using Newtonsoft.Json;
 using ICSharpCode.SharpZipLib.Zip;
-using CoESDBWrapperLib_x64;
 
 public partial class cESM : BaseDBOperator
 {
@@ -123,7 +122,7 @@ public partial class cESM : BaseDBOperator
         if (hasPic)
         {
             cTmpRepo tmpRepo = new cTmpRepo();
-            tmpRepo.Connect(zl);
+            tmpRepo.Connect(localDba);
             bool tmpFlag = tmpRepo.bee(rtId);
             zj.cao(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
         }
@@ -364,8 +363,8 @@ public partial class cESM : BaseDBOperator
         {
             if (!tmpExists) //YQC-1782
             {
-                BOTable tmpTab = tab.crg();
-                tmpTab.Connect(zl);
+                BOTable tmpTab = tab.GetBOTable();
+                tmpTab.Connect(localDba);
                 tmpTab.SetFilter("kk", dataKey);
                 rs = tmpTab.GetRs();
                 if (rs == null)

@@ -84,7 +84,7 @@ public partial class cESM : BaseDBOperator
 		string passing_stdName = "";
 		CLDBCommon.cESParams cESParams = new CLDBCommon.cESParams();
 		string newIdText = "";
-		// Submitted values are written and committed here in their own transaction on zl. They
+		// Submitted values are written and committed here in their own transaction on localDba. They
 		// stay written even if a later item fails and the per-item work rolls back.
 		SaveTableDatas(array2, array, rtId, yj.UserId, dictionary, querySets, toCheckRequired);
 		// IDs are generated and query rules run for every item before any per-item transaction is
@@ -173,7 +173,7 @@ public partial class cESM : BaseDBOperator
 				// swallowed, so they cannot replace the result already returned.
 				foreach (ESRtTable rt in yq)
 				{
-					zl.DeleteTable("T" + rt.Id, cESParams);
+					localDba.DeleteTable("T" + rt.Id, cESParams);
 				}
 			}
 			catch
@@ -308,7 +308,7 @@ public partial class cESM : BaseDBOperator
 		ESRtField fld;
 		ESRtField fld2;
 		ESRtTable rtById = yq.ItemById(cs.clr);
-		bOTable2.Connect(zl);
+		bOTable2.Connect(localDba);
 		string text = "T" + cs.clr;
 		// When cly is 4 the temp table carries a suffix, e.g. clr 3 and clx 7 give "T3_7" instead
 		// of "T3".
@@ -421,7 +421,7 @@ public partial class cESM : BaseDBOperator
 
 	private void SaveTableDatas(string[] passing_wiIds, string[] passing_stdIds, string rtIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<cy> toSearchClsLn = null, bool toCheckRequired = false)
 	{
-		zl.BeginTrans();
+		localDba.BeginTrans();
 		for (int i = 0; i < passing_stdIds.Length; i++)
 		{
 			string iD = passing_wiIds[i];
@@ -455,10 +455,10 @@ public partial class cESM : BaseDBOperator
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", text);
-				zl.ExecSql(ref sink_SqlStr, cESParams);
+				localDba.ExecSql(ref sink_SqlStr, cESParams);
 			}
 		}
-		zl.CommitTrans();
+		localDba.CommitTrans();
 		if (toSearchClsLn == null)
 		{
 			toSearchClsLn = GetQuerySetForSearch(rtIds, ym.QuerySetSearch, false);
@@ -482,7 +482,7 @@ public partial class cESM : BaseDBOperator
 		// is configured.
 		if (!string.IsNullOrEmpty(ym.QuerySetSearch))
 		{
-			zl.BeginTrans();
+			localDba.BeginTrans();
 			for (int i = 0; i < passing_stdIds.Length; i++)
 			{
 				string text3 = passing_wiIds[i];
@@ -490,7 +490,7 @@ public partial class cESM : BaseDBOperator
 				string stdId = text4;
 				GenerateDataSearchSetting(rtIds, stdId, saveUserId, ym.QuerySetSearch, m_oConnState.loginInfo.sesId, text3, ref text2, text4, toSearchClsLn);
 			}
-			zl.CommitTrans();
+			localDba.CommitTrans();
 		}
 	}
 
@@ -519,7 +519,7 @@ public partial class cESM : BaseDBOperator
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", stdId);
-				zl.ExecSql(ref sink_SqlStr, cESParams);
+				localDba.ExecSql(ref sink_SqlStr, cESParams);
 				// Each written field is taken out of the search list, so the search settings do
 				// not overwrite it.
 				for (int i = 0; i < toSearchClsLn.Count; i++)

@@ -73,7 +73,7 @@ public partial class cESM : BaseDBOperator
 
                 foreach (string sKey in dctToCommit.Keys)
                 {
-                    oTmpRepoe.bdv(this.yn, sKey);
+                    oTmpRepoe.PrepareLocalTemplate(this.yn, sKey);
 
                     obRqs = this.aeb(sKey, iTId);
 
@@ -494,7 +494,7 @@ public partial class cESM : BaseDBOperator
     private string GetAutoCommitDataXml(string rtId, int tId)
     {
         cWorkflowRepo obWR = new cWorkflowRepo();
-        obWR.Connect(this.zl);
+        obWR.Connect(this.localDba);
 
         var obWFs = new cWftFlds();
         obWR.InitWftFlds(rtId, tId, ref obWFs);

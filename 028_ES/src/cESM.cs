@@ -5,8 +5,6 @@ using Microsoft.VisualBasic;
 
 using CLDBCommon;
 
-using ESSyncQueue; 
-using ESSmCmd;
 
 public partial class cESM : BaseDBOperator
 {
@@ -126,7 +124,7 @@ public partial class cESM : BaseDBOperator
         tmpRepo.Connect(m_oConnState);
         
         //update local db
-        tmpRepo.bdv(yn, tmpId);
+        tmpRepo.PrepareLocalTemplate(yn, tmpId);
         cTmp oTmpLocal = tmpRepo.GetOne_Local(tmpId, m_sLocalDbKey);
         // The error is recorded, but whatever GetOne_Local returned is still handed back, so
         // callers must check the error state as well as the result.
@@ -403,7 +401,7 @@ public partial class cESM : BaseDBOperator
         if (string.IsNullOrEmpty(refDBTableIds) && string.IsNullOrEmpty(tables))
             return "";
 
-        cx drRepo = new cx();
+        ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
         cw drs = drRepo.cey(Enum_DataRef_RefType.eRefInStdFilter, refTabId == 0 ? "" : refTabId.ToString(), refFldIds, "", "");
         if (drs == null)
@@ -656,7 +654,7 @@ public partial class cESM : BaseDBOperator
     private string ReDefine_GetSetDataRefs(Enum_DataRef_RefType refType, string refTabId, string refFldIds, 
         string refTabId4Fld, string refFldIds4Fld)
     {
-        cx drRepo = new cx();
+        ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
         cw drs = drRepo.cey(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
         // A null result means the lookup failed, so ThrowError is called. An empty result means
@@ -673,7 +671,7 @@ public partial class cESM : BaseDBOperator
     private string ReDefine_GetSetDataRefs(ref string refNames, Enum_DataRef_RefType refType, string refTabId, string refFldIds,
         string refTabId4Fld, string refFldIds4Fld)
     {
-        cx drRepo = new cx();
+        ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
         cw drs = drRepo.cey(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
         if (drs == null) { ThrowError(drRepo.ErrInfo); }

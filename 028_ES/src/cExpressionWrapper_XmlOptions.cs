@@ -2,10 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;          //流式文件
 using System.Xml;
-using ESBase.Const;
-using ESBase.Helpers.DB;
-using ESBase.Logical;
-using ESBase.Utils;
 using ClESRule;
 using CLDBCommon;
 

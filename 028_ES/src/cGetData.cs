@@ -805,12 +805,12 @@ public class cGetData : BOSet
                 if (m_oDba.DBMSType != DBMSTypes.SQLServer)
                 {
                     string Sql_exec = "";
-                    Sql_temp = SqlHelper.gqz("create temporary table if not exists \"##GetDataRcs\"(Rcid nvarchar(50) null) on commit preserve rows");
-                    Sql_temp += SqlHelper.gqz("delete from \"##GetDataRcs\"");
+                    Sql_temp = SqlHelper.AddExecuteImmediate("create temporary table if not exists \"##GetDataRcs\"(Rcid nvarchar(50) null) on commit preserve rows");
+                    Sql_temp += SqlHelper.AddExecuteImmediate("delete from \"##GetDataRcs\"");
                     for (int j = 0; j < arrRcId.Length; j++)
                     {
                         _insertSql = string.Format("Insert into \"##GetDataRcs\" values ('{0}') ", arrRcId[j].Replace("'", "''"));
-                        Pubfunc.f_appItemToList(SqlHelper.gqz(_insertSql), ref Sql_pre, "", false);
+                        Pubfunc.f_appItemToList(SqlHelper.AddExecuteImmediate(_insertSql), ref Sql_pre, "", false);
                     }
                     Sql_exec = "begin " + Sql_temp + Sql_pre + " end;";
                     this.m_oDba.ExecSql(ref Sql_exec, params1, null, false, null);
@@ -1369,12 +1369,12 @@ public class cGetData : BOSet
                 if (m_oDba.DBMSType != DBMSTypes.SQLServer)
                 {
                     tmpSql = string.Format("create temporary table if not exists \"##{0}\"(ExcelServerRCID nvarchar(50) null) on commit preserve rows", subBot.TableAlias);
-                    Pubfunc.f_appItemToList(SqlHelper.gqz(tmpSql), ref tmpSqls, "", false);
+                    Pubfunc.f_appItemToList(SqlHelper.AddExecuteImmediate(tmpSql), ref tmpSqls, "", false);
                     tmpSql = string.Format("delete from \"##{0}\"", subBot.TableAlias);
-                    Pubfunc.f_appItemToList(SqlHelper.gqz(tmpSql), ref tmpSqls, "", false);
+                    Pubfunc.f_appItemToList(SqlHelper.AddExecuteImmediate(tmpSql), ref tmpSqls, "", false);
                     tmpSql = string.Format("insert into \"##{0}\" (ExcelServerRCID) select {0}.ExcelServerRCID from {1} as {0} {3} where {2}",
                         subBot.TableAlias, subBot.ViewName, subWhere, m_hSubTableProp[subBot.TableName].AttchJoin);
-                    Pubfunc.f_appItemToList(SqlHelper.gqz(tmpSql), ref tmpSqls, "", false);
+                    Pubfunc.f_appItemToList(SqlHelper.AddExecuteImmediate(tmpSql), ref tmpSqls, "", false);
                     filterWhere = string.Format("(exists (select 1 from \"##{0}\" as {0} where {0}.ExcelServerRCID={1}.ExcelServerRCID))", subBot.TableAlias, MainTable.TableAlias);
                 }
                 else

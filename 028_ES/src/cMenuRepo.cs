@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using CLDBCommon;
 using NPOI.HSSF.Util;
-using SqlDBHelper;
 using System.IO;
 
 /// <summary>
@@ -167,15 +166,15 @@ public class cMenuRepo : BOSet
 
     // Each parameter is added in the same step as its ?, so parameters follow the order of ? in
     // the filter: userId, then objType/c/r, then bannerId, then agentUserId.
-    Pubfunc.SetCol(ref paras, "userId", userId, ESDataTypes.ftInteger);
+    DBHelper.SetCol(ref paras, "userId", userId, ESDataTypes.ftInteger);
 
     if (onlyNewTmp == true)
     {
       // objType=1只限工单菜单，且工单是有新进展的
       filter_L1 = filter_L1 + " and a.objType=? and ( a.c> ? or a.r > ?)";
-      Pubfunc.SetCol(ref paras, "objType", 1, ESDataTypes.ftInteger);
-      Pubfunc.SetCol(ref paras, "c", 0, ESDataTypes.ftInteger);
-      Pubfunc.SetCol(ref paras, "r", 0, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "objType", 1, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "c", 0, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "r", 0, ESDataTypes.ftInteger);
     }
 
     if (!string.IsNullOrEmpty(objTypes))
@@ -193,7 +192,7 @@ public class cMenuRepo : BOSet
       // this case.
       tables_L1 = tables_L1 + ",ES_BannerItem b";
       filter_L1 = filter_L1 + " and a.objId=b.objId and b.bannerId=?";
-      Pubfunc.SetCol(ref paras, "bannerId", bannerId, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "bannerId", bannerId, ESDataTypes.ftInteger);
     }
 
     if (agentId != 0)
@@ -204,7 +203,7 @@ public class cMenuRepo : BOSet
      ((a.objType=1 or a.objType=2) and exists(select 1 from ES_v_UserAgent 
                           where rtId=a.Id and userId=a.userId 
                           and agentUserId=?)))";
-      Pubfunc.SetCol(ref paras, "agentUserId", agentId, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "agentUserId", agentId, ESDataTypes.ftInteger);
     }
 
     // 查询子树数据集
@@ -309,9 +308,9 @@ public class cMenuRepo : BOSet
     {
       // objType=1只限工单菜单，且工单是有新进展的
       filter_L1 = filter_L1 + " and a.objType=? and ( a.c> ? or a.r > ?)";
-      Pubfunc.SetCol(ref paras, "objType", 1, ESDataTypes.ftInteger);
-      Pubfunc.SetCol(ref paras, "c", 0, ESDataTypes.ftInteger);
-      Pubfunc.SetCol(ref paras, "r", 0, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "objType", 1, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "c", 0, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "r", 0, ESDataTypes.ftInteger);
     }
 
     if (!string.IsNullOrEmpty(objTypes))
@@ -500,12 +499,12 @@ public class cMenuRepo : BOSet
         " where a.wiType<=2 and (a.state1<>1 or (a.state1=1 and ((a.ComBy = b.UserId and a.tId in (select tId from ES_WfTask wft where wft.OtherVisible = 0)) "
         + "or a.tId in (select tId from ES_WfTask wft where wft.OtherVisible = 1)))) "
         + " and exists (select 1 from ES_RepCase rep where a.rcId=rep.rcId and rep.HidState=0) and a.state=0");
-      Pubfunc.SetCol(ref paras, "userId", userId, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "userId", userId, ESDataTypes.ftInteger);
 
       if (taskId != 0)
       {
         sql_L1 = sql_L1 + " and a.tId=?";
-        Pubfunc.SetCol(ref paras, "tId", taskId, ESDataTypes.ftInteger);
+        DBHelper.SetCol(ref paras, "tId", taskId, ESDataTypes.ftInteger);
       }
 
       sql_L1 = sql_L1 + " group by a.tId,a.state";
@@ -529,13 +528,13 @@ public class cMenuRepo : BOSet
         sql_L1 = "select tId,state,count(*) as menuPath,0 as readcount from ES_Workitem a where a.wiType<=2" +
           " and exists (select 1 from ES_RepCase rep where a.rcId=rep.rcId and rep.HidState=0)" +
           " and a.state=2 and a.comBy=?";
-        Pubfunc.SetCol(ref paras, "comBy", userId, ESDataTypes.ftInteger);
+        DBHelper.SetCol(ref paras, "comBy", userId, ESDataTypes.ftInteger);
         if (taskId != 0)
         {
           sql_L1 = sql_L1 + " and a.tId=?";
           // The finished part has its own ?, so it gets its own task parameter, added after the
           // open part's parameters.
-          Pubfunc.SetCol(ref paras, "tId1", taskId, ESDataTypes.ftInteger);
+          DBHelper.SetCol(ref paras, "tId1", taskId, ESDataTypes.ftInteger);
         }
 
         string st = "";
@@ -545,8 +544,8 @@ public class cMenuRepo : BOSet
         if (Pubfunc.SplitStr(doneTimeScope, ",", ref st, ref et))
         {
           sql_L1 = sql_L1 + " and a.comDate>=? and a.comDate<=?";
-          Pubfunc.SetCol(ref paras, "startDate", Convert.ToDateTime(st), ESDataTypes.ftDate);
-          Pubfunc.SetCol(ref paras, "endDate", Convert.ToDateTime(et), ESDataTypes.ftDate);
+          DBHelper.SetCol(ref paras, "startDate", Convert.ToDateTime(st), ESDataTypes.ftDate);
+          DBHelper.SetCol(ref paras, "endDate", Convert.ToDateTime(et), ESDataTypes.ftDate);
         }
 
         sql_L1 = sql_L1 + " group by a.tId,a.state";
@@ -573,20 +572,20 @@ public class cMenuRepo : BOSet
       sql_L1 = sql_L1 + @" and rt.rtId in (select rtId from ES_BannerItem itm,ES_v_BO bo 
                    where itm.bannerId=?
                        and itm.objId=bo.objId and bo.objType=1)";
-      Pubfunc.SetCol(ref paras, "bannerId", bannerId, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "bannerId", bannerId, ESDataTypes.ftInteger);
     }
     if (!string.IsNullOrEmpty( rtId))
     {
       sql_L1 = sql_L1 + " and rt.rtId=?";
-      Pubfunc.SetCol(ref paras, "rtId", rtId, ESDataTypes.ftString);
+      DBHelper.SetCol(ref paras, "rtId", rtId, ESDataTypes.ftString);
     }
     if (agentId != 0)
     {
       sql_L1 = sql_L1 + @" and exists(select 1 from ES_v_UserAgent 
             where rtId=rt.rtId 
               and userId=? and agentUserId=?)";
-      Pubfunc.SetCol(ref paras, "userId1", userId, ESDataTypes.ftInteger);
-      Pubfunc.SetCol(ref paras, "agentId", agentId, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "userId1", userId, ESDataTypes.ftInteger);
+      DBHelper.SetCol(ref paras, "agentId", agentId, ESDataTypes.ftInteger);
     }
     // Ordering by state first puts open groups (0) before finished ones (2).
     sql_L1 = sql_L1 + " order by a.state, rt.ordPath, rt.ordNum, bo.BoOrdNum, rt.RtNo, wft.tName";

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Security.Cryptography;
 using CLDBCommon;
-using GALNEVAN.DataProvider;
 using ClESRule;
 using System.Xml.Serialization;
 using System.Web;

@@ -3,11 +3,9 @@ using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using CLDBCommon;
 using ClESRule;
-using ClMimeMail;
 //使用泛型字典类并忽略大小写
 using ESDictionary = System.Collections.Generic.Dictionary<string, object>;
 using ESVariant = System.Collections.Generic.List<object>;
-using ClESWxMessage;
 
 /// <summary>
 /// 对表ES_ProcInst操作的类, 流程实例
@@ -166,7 +164,7 @@ public partial class cProcInstRepo : BOSet1
         if (cwt.TType == CESEnum_wfTaskType.transTask)
         {
             cTmpRepo ctr = new cTmpRepo(m_oConnState, "", "");
-            ctr.bdv(gxj, cwt.RtIdNew);
+            ctr.PrepareLocalTemplate(gxj, cwt.RtIdNew);
             createdWiId = gzw(cwt, oper, coStrInt, piId, defId, curWiId, val, tm);
         }
 

@@ -3,20 +3,8 @@ using System.Web;
 using System.Web.Services;
 using System.Collections.Generic;
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Globalize;
-using ESBasic.Helpers;
-using ESBasic.Loggers;
-using ESBasic.Geometry;
 using ESBasic.ObjectManagement;
-using ESBasic.Runtime;
-using ESBasic.CodeDom;
-using ESBasic.Char;
-using ESBasic.Caching;
-using ESBasic.Authenticating;
-using ESBasic.Threading;
 using CLDBCommon;
-using ESBasic.Collections;
 
 #region cProcInstRepo
 

@@ -4,7 +4,7 @@
 /// Every other sub table, views and the three queues alike, uses Enum_SaveAction.none, so adding
 /// rows to them here is not the same as marking them for saving.
 /// </summary>
-public class cProcInstRepo : BOSet1
+public partial class cProcInstRepo : BOSet1
 {
 	/// <summary>
 	/// Registration order matters. The main table comes first because every sub table and AddFk

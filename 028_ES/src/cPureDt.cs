@@ -1,5 +1,4 @@
 using CLDBCommon;
-using SqlDBHelper;
 
 /// <summary>
 /// Describes one data table. Id_0, Name_0 and OrgFields hold the values taken at the last snapshot,

@@ -2,13 +2,11 @@ using System;
 using System.Collections.Generic;
 
 
-using ESBasic.DesignPattern;
 using ESBasic;
 using CLDBCommon;
-using ESBasic.Net;
 
 
-public class cRelaMgr : ESBasic.DesignPattern.BOSet
+public class cRelaMgr : BOSet
 {
     #region 初始化
 
@@ -559,7 +557,7 @@ public class cRelaMgr : ESBasic.DesignPattern.BOSet
 
 #region 关联表单生成日志
 
-public class cCasePrtLog : ESBasic.DesignPattern.BOItem
+public class cCasePrtLog : BOItem
 {
     #region properties
     [ESPrimaryKey(true, true)]
@@ -582,14 +580,14 @@ public class cCasePrtLog : ESBasic.DesignPattern.BOItem
     /// <summary>
     /// Items filled from the database are marked as existing.
     /// </summary>
-    internal override void AfterLoadProperty()
+    internal override void __n280381b4c8703632d91e387f()
     {
         this.ExistsInDB = true;
     }
     #endregion properties
 }
 
-public class cCasePrtLogs : ESBasic.DesignPattern.BOList<cCasePrtLog>
+public class cCasePrtLogs : BOList<cCasePrtLog>
 {
 }
 
@@ -597,7 +595,7 @@ public class cCasePrtLogs : ESBasic.DesignPattern.BOList<cCasePrtLog>
 
 #region 找关联表单
 
-public class cRepCase : ESBasic.DesignPattern.BOItem
+public class cRepCase : BOItem
 {
     #region properties
     [ESPrimaryKey(true, false)]
@@ -624,7 +622,7 @@ public class cRepCase : ESBasic.DesignPattern.BOItem
     /// <summary>
     /// Id_0 records the id as loaded, so a later change of Id can still be compared against it.
     /// </summary>
-    internal override void AfterLoadProperty()
+    internal override void __n280381b4c8703632d91e387f()
     {
         this.ExistsInDB = true;
         this.Id_0 = this.Id;
@@ -634,7 +632,7 @@ public class cRepCase : ESBasic.DesignPattern.BOItem
 
 #endregion 找关联表单
 
-public class cRepCases : ESBasic.DesignPattern.BOList<cRepCase>
+public class cRepCases : BOList<cRepCase>
 {
     public void Add(cRepCase item)
     {

@@ -2936,9 +2936,9 @@ public class cRuleAgent:BaseDBOperator
                         }
                         insSql = insSql + (insSql.ToLower().IndexOf("as _a where") > -1 ? " and " : " where ")  + wiCond;
                         wiSql = "begin ";
-                        wiSql += SqlHelper.gqz(selSql);
-                        wiSql += SqlHelper.gqz(insSql);
-                        wiSql += SqlHelper.gqz(dropSql);
+                        wiSql += SqlHelper.AddExecuteImmediate(selSql);
+                        wiSql += SqlHelper.AddExecuteImmediate(insSql);
+                        wiSql += SqlHelper.AddExecuteImmediate(dropSql);
                         wiSql += " end;";
                     }
 

@@ -380,7 +380,7 @@ public class cRuleBase : BOItem
 	{
 		return true;
 	}
-	internal override void o_initNewDB_()
+	internal override void __n280381b4c8703632d91e387f()
 	{
 		ExistsInDB = true;
 		m_oRuleId_Old = RuleId;
@@ -1078,7 +1078,7 @@ public class cRuleBase : BOItem
                     {
                         hFrom.Add(oWord, oTab.RefName(true));
                     }
-                    if (CLDBCommon.DBHelper.IsOracle(DbType))
+                    if (DBHelper.IsOracle(DbType))
                     {
                         hFrom.Add(oWord, _TableRefName(oTab.RefName(true)));
                     }
@@ -1449,7 +1449,7 @@ public class cRuleBase : BOItem
         return false;
     }
 
-    protected string _sysFldName(ClESRule.CESEnum_SysFld fldName)
+    protected string _sysFldName(CESEnum_SysFld fldName)
     {
         return SqlHelper.SysFldName(fldName);
     }
@@ -1474,7 +1474,7 @@ public class cRuleBase : BOItem
     /// Wraps numbers with the DBMS null function and 0, and strings and ntext with ''. For example,
     /// x becomes F(x,0). Other types are left as they are.
     /// </summary>
-    protected void _AddIsNull(ClESRule.CESEnum_BaseType exprType, CLDBCommon.DBMSTypes dbmstype, ref string exprTxt)
+    protected void _AddIsNull(CESEnum_BaseType exprType, CLDBCommon.DBMSTypes dbmstype, ref string exprTxt)
     {
         switch (exprType)
         {
@@ -1494,7 +1494,7 @@ public class cRuleBase : BOItem
     {
         // Oracle names lose their "db.." prefix and their brackets. Other DBMS types keep the
         // reference name.
-        if (CLDBCommon.DBHelper.IsOracle(DbType))
+        if (DBHelper.IsOracle(DbType))
         {
             return _DropSquareBrackets(refName);
         }
@@ -1556,7 +1556,7 @@ public class cRuleBase : BOItem
         return _getDTName_incudeTheSymbolDot(fldSpec, ref tName);
     }
 
-    protected ClESRule.CESEnum_BaseType _getFldBaseType(string fldSpec)
+    protected CESEnum_BaseType _getFldBaseType(string fldSpec)
     {
         // Falls back to string whenever the table or field cannot be resolved.
         CESEnum_BaseType oRet = CESEnum_BaseType.esBaseTypeString;

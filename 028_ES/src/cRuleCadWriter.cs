@@ -3,11 +3,8 @@ using System.Collections.Generic;
 using System.Xml;
 using System.Linq;
 using ClESRule;
-using CaxImpExp;
-using CESEnum = CaxImpExpHelper.CESEnum;
 
 using CLDBCommon;
-using CaxModel;
 
 /// <summary>
 /// 字段自动填充细则
@@ -336,7 +333,7 @@ public class cRuleCadWriter : cRuleBase
         strTmplt += (strBr + strFlds);
 
         // 描述信息XML
-        XmlElement root = anu.CreateElement("desc") as XmlElement;
+        XmlElement root = m_xmllUtil.CreateElement("desc") as XmlElement;
 
         root.SetAttribute("txt", strTmplt);
 
@@ -442,8 +439,8 @@ public class cRuleCadWriter : cRuleBase
         {
             // JoinCond is stored as XML; the left and right side of each join item are renamed one
             // by one, and the rebuilt XML is written back.
-            this.anu.LoadXml(JoinCond);
-            XmlNode childNode = this.anu.DocumentElement;
+            this.m_xmllUtil.LoadXml(JoinCond);
+            XmlNode childNode = this.m_xmllUtil.DocumentElement;
 
             string exp;
             string expNew;
@@ -643,10 +640,10 @@ public class cRuleCadWriter : cRuleBase
             throw new ESUserInputException(m_oExp.ErrDescription);
         }
 
-        XmlElement fldNode = anu.CreateElement("fld");
+        XmlElement fldNode = m_xmllUtil.CreateElement("fld");
         fldNode.SetAttribute("finalSql", strFinalSql);
-        anu.LoadXml(strPath);
-        fldNode.AppendChild(anu.DocumentElement);
+        m_xmllUtil.LoadXml(strPath);
+        fldNode.AppendChild(m_xmllUtil.DocumentElement);
         aph(fldNode, "select");
 
         key = wrapFieldName(fldId);
@@ -763,10 +760,10 @@ public class cRuleCadWriter : cRuleBase
                     throw new ESUserInputException(m_oExp.ErrDescription);
                 }
 
-                root = anu.CreateElement("fld") as XmlElement;
+                root = m_xmllUtil.CreateElement("fld") as XmlElement;
                 root.SetAttribute("finalSql", strfinalSql);
-                anu.LoadXml(strPath);
-                root.AppendChild(anu.DocumentElement);
+                m_xmllUtil.LoadXml(strPath);
+                root.AppendChild(m_xmllUtil.DocumentElement);
 
                 aph(root, "match");
 

@@ -6,7 +6,6 @@ using System.Collections.Generic;
 using CLDBCommon;
 using ClESRule;
 using ClESNfs;
-using ESRuleRepo;
 
 /// <summary>
 /// Repository for delete-records rules. Each rule is a main-table row plus one ES_RuleDelCase row

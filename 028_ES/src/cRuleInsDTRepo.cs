@@ -7,11 +7,8 @@ using System.Xml;
 
 using System.Web.Services;
 
-using ADODB;
 
 using CLDBCommon;
-using CLLogWriter;
-using Win32;
 
 
 
@@ -119,7 +116,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             o.DistinctFromSelf = t.GetFldValue<int>("DistinctFromSelf", j) == 1;
             // User rules have no real destination table, so the name comes from a resource string
             // rather than the DtName column.
-            if (o.RuleType == cCERuleBase.Enum_RuleType.eRuleUser)
+            if (o.RuleType == Enum_RuleType.eRuleUser)
             {
                 o.DtNameDest = ResourceExternal.LoadResString("35870", "用户表");
             }

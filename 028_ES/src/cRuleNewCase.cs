@@ -83,11 +83,11 @@ public class cRuleNewCase : cRuleBase
         try
         {
             _PreCompile(st, replaceDtName, replaceFldNames);
-            XmlElement specs_e = m_doc.CreateElement("specs");
+            XmlElement specs_e = m_xmllUtil.CreateElement("specs");
 
             string sql = "";
             XmlElement spec_e_;
-            spec_e_ = m_doc.CreateElement("spec");
+            spec_e_ = m_xmllUtil.CreateElement("spec");
             specs_e.AppendChild(spec_e_);
             spec_e_.SetAttribute("usedb", "0");
             // sql is shared by both specs. This is safe because _create_select_sql always
@@ -105,12 +105,12 @@ public class cRuleNewCase : cRuleBase
                 XmlElement params_e = (XmlElement)spec_e_.SelectSingleNode("params");
                 if (params_e == null)
                 {
-                    params_e = m_doc.CreateElement("params");
+                    params_e = m_xmllUtil.CreateElement("params");
                     spec_e_.AppendChild(params_e);
                 }
                 _getSpec_newParam(ref params_e, Enum_ParamType.esParamUserId, Enum_ExpDataType.esDTypeNum, cstUserId);
             }
-            spec_e_ = m_doc.CreateElement("spec");
+            spec_e_ = m_xmllUtil.CreateElement("spec");
             specs_e.AppendChild(spec_e_);
             spec_e_.SetAttribute("usedb", "1");
             _create_select_sql(ref sql, true);
@@ -124,14 +124,14 @@ public class cRuleNewCase : cRuleBase
                 XmlElement params_e = (XmlElement)spec_e_.SelectSingleNode("params");
                 if (params_e == null)
                 {
-                    params_e = m_doc.CreateElement("params");
+                    params_e = m_xmllUtil.CreateElement("params");
                     spec_e_.AppendChild(params_e);
                 }
                 _getSpec_newParam(ref params_e, Enum_ParamType.esParamUserId, Enum_ExpDataType.esDTypeNum, cstUserId);
             }
             if (!String.IsNullOrEmpty(ExecCond))
             {
-                XmlNode cond_e = specs_e.AppendChild(m_doc.CreateElement("cond"));
+                XmlNode cond_e = specs_e.AppendChild(m_xmllUtil.CreateElement("cond"));
                 cond_e.InnerXml = _getExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
             return specs_e.OuterXml;
@@ -272,7 +272,7 @@ public class cRuleNewCase : cRuleBase
             }
 
             _ParseExpression(ref m_oAllExpr, fillmanner_.Expr, fillmanner_.BaseType, ref isql_, ref bAggregate, ref fldmap_param_e_);
-            item_e_ = m_doc.CreateElement("fld");
+            item_e_ = m_xmllUtil.CreateElement("fld");
             item_e_.SetAttribute("baseType", ((int)fillmanner_.BaseType).ToString());
             item_e_.SetAttribute("expr", fillmanner_.Expr);
             item_e_.SetAttribute("fldIdDest", fillmanner_.RtfIdDest.ToString());
@@ -342,7 +342,7 @@ public class cRuleNewCase : cRuleBase
         sFillmanner = _makeDesc_fillManner(FillManner.Desc, ref sDesc);
         sExecCon = _makeDesc_ExecCond(ExecCond, ref sDesc);
 
-        XmlElement desc_e = m_doc.CreateElement("desc");
+        XmlElement desc_e = m_xmllUtil.CreateElement("desc");
         desc_e.SetAttribute("txt", sDesc);
         _makeDesc_newRGBNode(ref desc_e, sRt, 255, 0, 0);
         if (!String.IsNullOrEmpty(sWhere))

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using CoESDBWrapperLib_x64;
 using CLDBCommon;
 using ClESRule;
 using System.Xml;

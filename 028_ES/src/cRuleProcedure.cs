@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Xml;
 using System.Collections.Generic;
-using ESArchive;
 using ESBasic;
 using ClESNfs;
 using CLDBCommon;
@@ -89,7 +88,7 @@ public class cRuleProcedure : cRuleBase {
         if (!string.IsNullOrEmpty(DtNameDest)) {
             ESRtTable oTab = RtTables.Item(DtNameDest);
             if (oTab == null) {
-                throw new ESBasic.ESUserInputException(string.Format("The filling-into table [{0}] does not exist.", DtNameDest));
+                throw new ESUserInputException(string.Format("The filling-into table [{0}] does not exist.", DtNameDest));
             }
             DestTabStyle = oTab.Style;
             RttIdDest = oTab.Id;
@@ -118,8 +117,8 @@ public class cRuleProcedure : cRuleBase {
         }
 
         if (!string.IsNullOrEmpty(JoinCond)) {
-            m_oXMLDoc.LoadXml(JoinCond);
-            XmlElement rootElement = m_oXMLDoc.DocumentElement;
+            m_xmllUtil.LoadXml(JoinCond);
+            XmlElement rootElement = m_xmllUtil.DocumentElement;
             string exp = "";
             string newExp = "";
             foreach (XmlElement cond in rootElement.ChildNodes) {
@@ -146,17 +145,17 @@ public class cRuleProcedure : cRuleBase {
     public string GetSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "", bool onlyIncludeUsedDBTab = false) {
         try {
             if (m_oAllExpr == null) {
-                m_oAllExpr = m_oXMLDoc.CreateElement("root");
+                m_oAllExpr = m_xmllUtil.CreateElement("root");
             }
 
             _PreCompile(st, replaceDtName, replaceFldNames);
 
-            XmlElement root = m_oXMLDoc.CreateElement("specs");
+            XmlElement root = m_xmllUtil.CreateElement("specs");
 
             string paramSql = "";
             XmlElement specParamNode = null;
             if (ParamSet.Count > 0) {
-                specParamNode = m_oXMLDoc.CreateElement("specParam");
+                specParamNode = m_xmllUtil.CreateElement("specParam");
                 root.AppendChild(specParamNode);
 
                 _getProcedureParamSql(ref paramSql);
@@ -174,14 +173,14 @@ public class cRuleProcedure : cRuleBase {
             string execSql = "";
             _getProcedureSelectAndExecSql(ref selectSql, ref tmpDbTabSql, ref execSql);
             if (!string.IsNullOrEmpty(tmpDbTabSql)) {
-                specParamNode = m_oXMLDoc.CreateElement("specTmpTabSql");
+                specParamNode = m_xmllUtil.CreateElement("specTmpTabSql");
                 root.AppendChild(specParamNode);
                 specParamNode.SetAttribute("sql", tmpDbTabSql);
                 getSpec_(ref specParamNode, false, null, Enum_esExpUseFor.esExpUseForUnknow, false);
                 ClearAllExpr_();
             }
             if (!string.IsNullOrEmpty(execSql)) {
-                specParamNode = m_oXMLDoc.CreateElement("specExecSql");
+                specParamNode = m_xmllUtil.CreateElement("specExecSql");
                 root.AppendChild(specParamNode);
                 specParamNode.SetAttribute("sql", execSql);
                 getSpec_(ref specParamNode, false, null, Enum_esExpUseFor.esExpUseForUnknow, ParamSet.Count > 0);
@@ -208,7 +207,7 @@ public class cRuleProcedure : cRuleBase {
             root.AppendChild(specNode);
 
             if (!string.IsNullOrEmpty(ExecCond)) {
-                XmlNode execNode = root.AppendChild(m_oXMLDoc.CreateElement("cond"));
+                XmlNode execNode = root.AppendChild(m_xmllUtil.CreateElement("cond"));
                 execNode.InnerXml = _GetExecCondSpec(st, replaceDtName, replaceFldNames);
             }
 
@@ -271,7 +270,7 @@ public class cRuleProcedure : cRuleBase {
                             XmlElement rttNodes = Pubfunc.getNode(specNode, "rtts");
                             rttNodes.RemoveChild(rttNode);
 
-                            rttHeadNode1 = m_oXMLDoc.CreateElement("t");
+                            rttHeadNode1 = m_xmllUtil.CreateElement("t");
                             rttHeadNode1.SetAttribute("id", RttId.ToString());
                             rttHeadNode1.SetAttribute("name", item.Name);
                             rttHeadNode1.SetAttribute("headMark", "1");
@@ -279,7 +278,7 @@ public class cRuleProcedure : cRuleBase {
 
                             rttNodes.AppendChild(rttHeadNode1);
 
-                            rttHeadNode2 = m_oXMLDoc.CreateElement("t");
+                            rttHeadNode2 = m_xmllUtil.CreateElement("t");
                             rttHeadNode2.SetAttribute("id", RttId.ToString());
                             rttHeadNode2.SetAttribute("name", item.Name);
                             rttHeadNode2.SetAttribute("headMark", "2");
@@ -381,26 +380,26 @@ public class cRuleProcedure : cRuleBase {
     private void _getProcedureTmpDbTabSqlSpecNode(ref XmlElement specNode) {
         XmlElement rttsNode = (XmlElement)specNode.SelectSingleNode("rtts");
         if (rttsNode == null) {
-            rttsNode = m_oXMLDoc.CreateElement("rtts");
+            rttsNode = m_xmllUtil.CreateElement("rtts");
             specNode.AppendChild(rttsNode);
         }
 
         int RttId = RttIdDest;
         XmlElement specRttNode = Pubfunc.getNode(rttsNode, string.Format("t[@id='{0}']", RttId));
         if (specRttNode == null) {
-            specRttNode = m_oXMLDoc.CreateElement("t");
+            specRttNode = m_xmllUtil.CreateElement("t");
             specRttNode.SetAttribute("id", RttId.ToString());
             specRttNode.SetAttribute("name", DtNameDest);
             rttsNode.AppendChild(specRttNode);
         }
 
         XmlElement specFldNode = null;
-        specFldNode = m_oXMLDoc.CreateElement("f");
+        specFldNode = m_xmllUtil.CreateElement("f");
         specFldNode.SetAttribute("id", "0");
         specFldNode.SetAttribute("name", "rn");
         specRttNode.AppendChild(specFldNode);
         if (DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetNumOfFillFormCols() == 0) {
-            specFldNode = m_oXMLDoc.CreateElement("f");
+            specFldNode = m_xmllUtil.CreateElement("f");
             specFldNode.SetAttribute("id", "0");
             specFldNode.SetAttribute("name", "cn");
             specRttNode.AppendChild(specFldNode);
@@ -412,7 +411,7 @@ public class cRuleProcedure : cRuleBase {
                 fldIdDest = item.RtfIdDest;
                 specFldNode = Pubfunc.getNode(specRttNode, string.Format("f[@id='{0}']", fldIdDest));
                 if (specFldNode == null) {
-                    specFldNode = m_oXMLDoc.CreateElement("f");
+                    specFldNode = m_xmllUtil.CreateElement("f");
                     specFldNode.SetAttribute("id", fldIdDest.ToString());
                     specFldNode.SetAttribute("name", item.FldName);
                     specRttNode.AppendChild(specFldNode);
@@ -497,11 +496,11 @@ public class cRuleProcedure : cRuleBase {
             fldAlias = _getProcedureParamSql_FldAlias(param);
             select.Add(fldAlias, sDummyFormula);
 
-            specFldNode = m_oXMLDoc.CreateElement("fld");
+            specFldNode = m_xmllUtil.CreateElement("fld");
             specFldNode.SetAttribute("finalSql", sDummyFormula);
 
-            m_oXMLDoc.LoadXml(sExpInSql);
-            specFldNode.AppendChild(m_oXMLDoc.DocumentElement);
+            m_xmllUtil.LoadXml(sExpInSql);
+            specFldNode.AppendChild(m_xmllUtil.DocumentElement);
 
             //sql 短变量范围
             SqlType = "select";
@@ -961,7 +960,7 @@ public class cRuleProcedure : cRuleBase {
             desc = desc + newLine + GetErrMsg(35634, new string[0]) + newLine + space + stopCondDesc;
         }
 
-        XmlElement descNode = m_oXMLDoc.CreateElement("desc");
+        XmlElement descNode = m_xmllUtil.CreateElement("desc");
         descNode.SetAttribute("txt", desc);
         if (!string.IsNullOrEmpty(dtsDesc)) {
             _makeDesc_newRGBNode(ref descNode, dtsDesc, 255, 0, 0);

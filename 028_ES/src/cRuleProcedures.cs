@@ -1,5 +1,4 @@
 using System.Xml.Serialization;
-using CLRule;
 using System.Collections.Concurrent;
 using NPOI.HPSF;
 using NPOI.HSSF.UserModel;

@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
 using CLDBCommon;
-using ce.db;
-using ClESGB;
 using ClESNfs;
 using ClESRule;
 
@@ -397,14 +395,14 @@ public class cRuleQry : cRuleBase
                                 xmlTemp_Root.RemoveChild(xmlTabMap);
 
                                 // 节点1
-                                XmlElement xmlTemp1 = xmlDoc.CreateElement("t");
+                                XmlElement xmlTemp1 = m_xmllUtil.CreateElement("t");
                                 xmlTemp1.SetAttribute("id", iTabId.ToString());
                                 xmlTemp1.SetAttribute("name", oTemp.Name);
                                 xmlTemp1.SetAttribute("headMark", "1");
                                 xmlTemp1.SetAttribute("cn", "1");
                                 xmlTemp_Root.AppendChild(xmlTemp1);
                                 // 节点2
-                                XmlElement xmlTemp2 = xmlDoc.CreateElement("t");
+                                XmlElement xmlTemp2 = m_xmllUtil.CreateElement("t");
                                 xmlTemp2.SetAttribute("id", iTabId.ToString());
                                 xmlTemp2.SetAttribute("name", oTemp.Name);
                                 xmlTemp2.SetAttribute("headMark", "2");
@@ -546,7 +544,7 @@ public class cRuleQry : cRuleBase
         XmlElement xmlRtts = (XmlElement)xmlSql.SelectSingleNode("rtts");
         if (xmlRtts == null)
         {
-            xmlRtts = xmlDoc.CreateElement("rtts");
+            xmlRtts = m_xmllUtil.CreateElement("rtts");
             xmlSql.AppendChild(xmlRtts);
         }
 
@@ -554,7 +552,7 @@ public class cRuleQry : cRuleBase
         XmlElement xmlRtt = Pubfunc.getNode(xmlRtts, string.Format("t[@id='{0}']", iTabId));
         if (xmlRtt == null)
         {
-            xmlRtt = xmlDoc.CreateElement("t");
+            xmlRtt = m_xmllUtil.CreateElement("t");
             xmlRtt.SetAttribute("id", iTabId.ToString());
             xmlRtt.SetAttribute("name", m_oFillManner.DtNameDest);
             xmlRtts.AppendChild(xmlRtt);
@@ -562,7 +560,7 @@ public class cRuleQry : cRuleBase
 
         XmlElement xmlRtf = null;
 
-        xmlRtf = xmlDoc.CreateElement("f");
+        xmlRtf = m_xmllUtil.CreateElement("f");
         xmlRtf.SetAttribute("id", "0");
         xmlRtf.SetAttribute("name", "rn");
         xmlRtt.AppendChild(xmlRtf);
@@ -570,7 +568,7 @@ public class cRuleQry : cRuleBase
         // Only a cross destination where axa() is 0 has a second key column, cn.
         if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.axa() == 0)
         {
-            xmlRtf = xmlDoc.CreateElement("f");
+            xmlRtf = m_xmllUtil.CreateElement("f");
             xmlRtf.SetAttribute("id", "0");
             xmlRtf.SetAttribute("name", "cn");
             xmlRtt.AppendChild(xmlRtf);
@@ -586,7 +584,7 @@ public class cRuleQry : cRuleBase
                 xmlRtf = Pubfunc.getNode(xmlRtt, string.Format("f[@id='{0}']", iFldId));
                 if (xmlRtf == null)
                 {
-                    xmlRtf = xmlDoc.CreateElement("f");
+                    xmlRtf = m_xmllUtil.CreateElement("f");
                     xmlRtf.SetAttribute("id", iFldId.ToString());
                     xmlRtf.SetAttribute("name", oFillItem.FldName);
                     xmlRtt.AppendChild(xmlRtf);
@@ -904,12 +902,12 @@ public class cRuleQry : cRuleBase
             }
 
             //字段的余下部分
-            xmlFldSpec = xmlDoc.CreateElement("fld");
+            xmlFldSpec = m_xmllUtil.CreateElement("fld");
             xmlFldSpec.SetAttribute("finalSql", szExpTxt);
             // LoadXml replaces the content of the shared xmlDoc, so its root is taken right away
             // and appended to the element created before the load.
-            xmlDoc.LoadXml(szExpSpec);
-            xmlFldSpec.AppendChild(xmlDoc.DocumentElement);
+            m_xmllUtil.LoadXml(szExpSpec);
+            xmlFldSpec.AppendChild(m_xmllUtil.DocumentElement);
 
             aph(xmlFldSpec, "select");
 
@@ -938,10 +936,10 @@ public class cRuleQry : cRuleBase
                 {
                     throw new ESUserInputException(m_oExp.ErrDescription);
                 }
-                xmlFldSpec = xmlDoc.CreateElement("fld");
+                xmlFldSpec = m_xmllUtil.CreateElement("fld");
                 xmlFldSpec.SetAttribute("finalSql", szExpTxt);
-                xmlDoc.LoadXml(szExpSpec);
-                xmlFldSpec.AppendChild(xmlDoc.DocumentElement);
+                m_xmllUtil.LoadXml(szExpSpec);
+                xmlFldSpec.AppendChild(m_xmllUtil.DocumentElement);
                 aph(xmlFldSpec, "select");
                 if (!m_oFillManner.awz)
                 {
@@ -983,12 +981,12 @@ public class cRuleQry : cRuleBase
     {
         if (!string.IsNullOrEmpty(this.SortFlds))
         {
-            xmlDoc.LoadXml(this.SortFlds);
+            m_xmllUtil.LoadXml(this.SortFlds);
             string szSortFldName = "";
             string szTabName = "";
             string szFldName = "";
 
-            foreach (XmlElement xmlSortNode in xmlDoc.DocumentElement.SelectNodes("//sort"))
+            foreach (XmlElement xmlSortNode in m_xmllUtil.DocumentElement.SelectNodes("//sort"))
             {
                 szSortFldName = xmlSortNode.GetAttribute("fld");
                 szTabName = szSortFldName.Split('.')[0];
@@ -1256,7 +1254,7 @@ public class cRuleQry : cRuleBase
         }
 
         // xml
-        XmlElement xmlDesc = xmlDoc.CreateElement("desc");
+        XmlElement xmlDesc = m_xmllUtil.CreateElement("desc");
         xmlDesc.SetAttribute("txt", szDtOut);
         if (!string.IsNullOrEmpty(szTabNames))
         {
@@ -1335,7 +1333,7 @@ public class cRuleQry : cRuleBase
             }
         }
 
-        XmlElement xmlDesc = xmlDoc.CreateElement("desc");
+        XmlElement xmlDesc = m_xmllUtil.CreateElement("desc");
         xmlDesc.SetAttribute("txt", szDtOut);
         if (!string.IsNullOrEmpty(szDtOut))
         {

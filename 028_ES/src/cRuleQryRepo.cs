@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using CLCmpLog;
 using CLDBCommon;
 
 public class cRuleQryRepo:BOSet
@@ -35,43 +34,43 @@ public class cRuleQryRepo:BOSet
         base.AddFldInMain("FillFirstOp", CLDBCommon.ESDataTypes.esInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "");
         base.AddFldInMain("UnFilterBeforeClear", CLDBCommon.ESDataTypes.esInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "");
         //spec records
-        base.AddFldInMain("RttIdDest", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("SDts", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);//引用到的表、字段
-        base.AddFldInMain("JoinCond", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("SortFlds", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("InputVars", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IsDistinct", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("TopN", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
+        base.AddFldInMain("RttIdDest", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("SDts", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);//引用到的表、字段
+        base.AddFldInMain("JoinCond", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("SortFlds", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("InputVars", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IsDistinct", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("TopN", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
         base.AddFldInMain("AppHide", CLDBCommon.ESDataTypes.esInt, "");
         base.AddFldInMain("AppMenu", CLDBCommon.ESDataTypes.esInt, "");
         base.AddFldInMain("AppVBA", CLDBCommon.ESDataTypes.esInt, "");
-        base.AddFldInMain("ExecCondition", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("ExecConSpec", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IfClearDataFld", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IfDelRow", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("FillIfNotMatch", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("FillAtTop", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IfReOrder", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("DtName", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("Style", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("DistinctFromSelf", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("HInterval", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IntervalUnit", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("StartCondText", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("StartCondSpec", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("StopCondText", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("StopCondSpec", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("StopCondJudgeAt", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("CaxDocType", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("CaxDts", CLDBCommon.ESDataTypes.esString, "", "", 500, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("CaxDtNames", CLDBCommon.ESDataTypes.esString, "", "", 500, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("OptimizedManualSelection", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("Optimized", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("OrdBySpec", CLDBCommon.ESDataTypes.esString, "", "", 3000, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("OrdBy", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("PageSize", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IsNullLock", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInMain("IsUnLock", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
+        base.AddFldInMain("ExecCondition", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("ExecConSpec", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IfClearDataFld", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IfDelRow", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("FillIfNotMatch", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("FillAtTop", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IfReOrder", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("DtName", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("Style", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("DistinctFromSelf", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("HInterval", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IntervalUnit", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("StartCondText", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("StartCondSpec", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("StopCondText", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("StopCondSpec", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("StopCondJudgeAt", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("CaxDocType", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("CaxDts", CLDBCommon.ESDataTypes.esString, "", "", 500, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("CaxDtNames", CLDBCommon.ESDataTypes.esString, "", "", 500, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("OptimizedManualSelection", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("Optimized", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("OrdBySpec", CLDBCommon.ESDataTypes.esString, "", "", 3000, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("OrdBy", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("PageSize", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IsNullLock", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInMain("IsUnLock", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
 
 
         //Ak
@@ -125,19 +124,19 @@ public class cRuleQryRepo:BOSet
         base.AddFldInSub("ES_RuleFill", "Num", CLDBCommon.ESDataTypes.esInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "");
         base.AddFldInSub("ES_RuleFill", "Locked", CLDBCommon.ESDataTypes.esInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "");
         base.AddFldInSub("ES_RuleFill", "UpdTime", CLDBCommon.ESDataTypes.esDate, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "");
-        base.AddFldInSub("ES_RuleFill", "FldName", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInSub("ES_RuleFill", "BaseType", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInSub("ES_RuleFill", "HeadMark", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInSub("ES_RuleFill", "SheetId", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInSub("ES_RuleFill", "PicType", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
-        base.AddFldInSub("ES_RuleFill", "SpecialBaseType", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_RuleFill", "FldName", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_RuleFill", "BaseType", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_RuleFill", "HeadMark", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_RuleFill", "SheetId", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_RuleFill", "PicType", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_RuleFill", "SpecialBaseType", CLDBCommon.ESDataTypes.esInt, "", "", 0, false, CESEnum_SysId.none, true);
         base.AddFk("ES_RuleFill", "RuleId", "RuleId", BOSet.Enum_DelAction.cascade, BOSet.Enum_DelAction.none);
 
         //ES_WftRules
         base.AddSubTable("ES_WftRules", "ES_v_WftRules", "", "", true, BOSet.Enum_SaveAction.add_upd, BOSet.Enum_RelaType.One2Many, "", "");
         base.AddFldInSub("ES_WftRules", "RuleId", CLDBCommon.ESDataTypes.esString, "", "");
         base.AddFldInSub("ES_WftRules", "TId", CLDBCommon.ESDataTypes.esInt, "", "");
-        base.AddFldInSub("ES_WftRules", "TName", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CLDBCommon.CESEnum_SysId.none, true);
+        base.AddFldInSub("ES_WftRules", "TName", CLDBCommon.ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
         base.AddFldInSub("ES_WftRules", "UpdTime", CLDBCommon.ESDataTypes.esDate, "", "");
         base.AddFk("ES_WftRules", "RuleId", "RuleId", BOSet.Enum_DelAction.cascade, BOSet.Enum_DelAction.none);
 
@@ -925,7 +924,7 @@ public class cRuleQryRepo:BOSet
     /// Each non-empty filter list becomes one IN filter. The first value opens the filter and the
     /// rest are appended to it.
     /// </summary>
-    public cRuleQrys GetAll(CLDBCommon.CESType_FilterRule filter)
+    public cRuleQrys GetAll(CESType_FilterRule filter)
     {
         ClearValuesAndFilter();
         string[] values=null;
@@ -1018,7 +1017,7 @@ public class cRuleQryRepo:BOSet
     {
         ClearValuesAndFilter();
 
-        CLDBCommon.CESType_FilterRule filter = new CESType_FilterRule();
+        CESType_FilterRule filter = new CESType_FilterRule();
         filter.rtIds = rtId;
         filter.wftId = wftId;
         filter.ContainDisabled = containDisabled;
@@ -1192,8 +1191,8 @@ public class cRuleQryRepo:BOSet
                 System.Xml.XmlElement spec = xmlDoc.CreateElement("spec");
                 // usedb is set to "0" on every generated spec.
                 spec.SetAttribute("usedb", "0");
-                System.Xml.XmlElement wherePart = (System.Xml.XmlElement)(spec.AppendChild(xmlDoc.CreateElement(tab.Style == CLDBCommon.CESEnum_TabStyle.simple ? "params" : "rtts")));
-                string tabAlias = RulePubFunc.GetTabAlias_(CLCmpLog.enum_fromTableType.tbTempTable, tab.RtId, tab.Id, "", DBMSTypes.eNone);
+                System.Xml.XmlElement wherePart = (System.Xml.XmlElement)(spec.AppendChild(xmlDoc.CreateElement(tab.Style == CESEnum_TabStyle.simple ? "params" : "rtts")));
+                string tabAlias = RulePubFunc.GetTabAlias_(enum_fromTableType.tbTempTable, tab.RtId, tab.Id, "", DBMSTypes.eNone);
                 System.Xml.XmlElement rttNode = null;
                 System.Xml.XmlElement rtfNode = null;
                 List<string> fldSqlList = new List<string>();
@@ -1344,9 +1343,9 @@ public class cRuleQryRepo:BOSet
                 System.Xml.XmlDocument xmlDoc = new System.Xml.XmlDocument();
                 System.Xml.XmlElement spec = xmlDoc.CreateElement("spec");
                 spec.SetAttribute("usedb", "0");
-                System.Xml.XmlElement wherePart = (System.Xml.XmlElement)(spec.AppendChild(xmlDoc.CreateElement(tab.Style == CLDBCommon.CESEnum_TabStyle.simple ? "params" : "rtts")));
+                System.Xml.XmlElement wherePart = (System.Xml.XmlElement)(spec.AppendChild(xmlDoc.CreateElement(tab.Style == CESEnum_TabStyle.simple ? "params" : "rtts")));
                 List<string> fldSqlList = new List<string>();
-                string tabAlias = RulePubFunc.GetTabAlias_(CLCmpLog.enum_fromTableType.tbTempTable, tab.RtId, tab.Id, "", DBMSTypes.eNone);
+                string tabAlias = RulePubFunc.GetTabAlias_(enum_fromTableType.tbTempTable, tab.RtId, tab.Id, "", DBMSTypes.eNone);
 
                 foreach (ESAttchField attch1 in joinGrps)
                 {

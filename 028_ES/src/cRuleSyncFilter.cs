@@ -46,11 +46,11 @@ public class cRuleSyncFilter : cRuleBase
 		{
 			this._PreCompile(st, replaceDtName, replaceFldNames);
 
-			XmlElement specsNode = anu.CreateElement("specs");
+			XmlElement specsNode = m_xmllUtil.CreateElement("specs");
 			string strSql = "";
 
 			XmlElement specNode = null;
-			specNode = anu.CreateElement("spec");
+			specNode = m_xmllUtil.CreateElement("spec");
 			specsNode.AppendChild(specNode);
 			specNode.SetAttribute("usedb", "0");
             // strSql is reused; the second _getSql call overwrites it, and an empty result leaves
@@ -65,7 +65,7 @@ public class cRuleSyncFilter : cRuleBase
 			// come from the database.
 			this.getSpec_(ref specNode, false);
 
-			specNode = anu.CreateElement("spec");
+			specNode = m_xmllUtil.CreateElement("spec");
 			specsNode.AppendChild(specNode);
 			specNode.SetAttribute("usedb", "1");
             this._getSql(ref strSql, true);

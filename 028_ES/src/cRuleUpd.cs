@@ -72,14 +72,14 @@ public class cRuleUpd : cRuleBase
 		{
 			this._PreCompile(st, replaceDtName, replaceFldNames);
 
-			XmlElement specsNode = anu.CreateElement("specs");
+			XmlElement specsNode = m_xmllUtil.CreateElement("specs");
 			string strSql = "";
 			string strSqlForSelect = "";
 			string strSqlRereadRcId = "";
 			XmlElement oAllExpr = null;
 
             XmlElement specNode = null;
-            specNode = anu.CreateElement("spec");
+            specNode = m_xmllUtil.CreateElement("spec");
             specsNode.AppendChild(specNode);
             specNode.SetAttribute("usedb", "0");
             this._getSql(ref strSql, ref strSqlForSelect, ref strSqlRereadRcId, ref oAllExpr);
@@ -97,7 +97,7 @@ public class cRuleUpd : cRuleBase
 			}
 			getSpec_(ref specNode, false, oAllExpr);
 
-			specNode = anu.CreateElement("spec");
+			specNode = m_xmllUtil.CreateElement("spec");
 			specsNode.AppendChild(specNode);
 			specNode.SetAttribute("usedb", "1");
             // Second pass reads form variables from the database; outputs from the first pass are
@@ -158,7 +158,7 @@ public class cRuleUpd : cRuleBase
 
 			if (!string.IsNullOrEmpty(ExecCond))
 			{
-				XmlNode condNode = specsNode.AppendChild(this.anu.CreateElement("cond"));
+				XmlNode condNode = specsNode.AppendChild(this.m_xmllUtil.CreateElement("cond"));
 				condNode.InnerXml = this.aqi(st, replaceDtName, replaceFldNames);
 			}
 
@@ -412,7 +412,7 @@ public class cRuleUpd : cRuleBase
 			return;
 		}
 
-		XmlElement strValExprOld = this.anu.CreateElement("root");
+		XmlElement strValExprOld = this.m_xmllUtil.CreateElement("root");
 		aph(setM.ExprNode, "select", ref strValExprOld);
 		bool bReadDBVal = false;
 		List<string> arrSqlGroupBy = new List<string> ();
@@ -465,7 +465,7 @@ public class cRuleUpd : cRuleBase
 			// Throws or fails when a configured field is not in the target table.
 			setM.RealFldName = oTab.Fields.Item(setM.FldName).RealName;
 
-			strValExpr_repaired = this.anu.CreateElement("fld");
+			strValExpr_repaired = this.m_xmllUtil.CreateElement("fld");
 			strValExpr_repaired.SetAttribute("finalSql", oneVal);
 			strValExpr_repaired.AppendChild(strValExpr);
 			setM.ExprNode = strValExpr_repaired;
@@ -532,7 +532,7 @@ public class cRuleUpd : cRuleBase
 
 		string callCond = _makeDesc_ExecCond(this.ExecCond, ref pre);
 
-		XmlElement rangeNodes = this.anu.CreateElement("desc");
+		XmlElement rangeNodes = this.m_xmllUtil.CreateElement("desc");
 		rangeNodes.SetAttribute("txt", pre);
 
 		afterOrLeft = "[" + afterOrLeft + "]";

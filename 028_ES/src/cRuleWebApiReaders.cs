@@ -1,4 +1,3 @@
-using DatabaseWrapper;
 
 /// <summary>
 /// サーバに登録されている webapi_connect 一覧

@@ -2,13 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
-using ClEsPub_x64;
-using ClESCrypt_x64;
-using ClESParam_x64;
 using System.Windows.Forms;
-using ClESDBTable_x64;
-using ClESNfs_x64;
-using ClESRule_x64;
 
 public class cRuleInsDT : cRuleBase
 {
@@ -114,11 +108,11 @@ public class cRuleInsDT : cRuleBase
             // and specs below depend on.
             _PreCompile(st, replaceDtName, replaceFldNames);
 
-            XmlElement xSpecs = m_xDoc.CreateElement("specs");
+            XmlElement xSpecs = m_xmllUtil.CreateElement("specs");
             string sql = "";
             XmlElement xSpec = null;
             //
-            xSpec = m_xDoc.CreateElement("spec");
+            xSpec = m_xmllUtil.CreateElement("spec");
             xSpecs.AppendChild(xSpec);
             xSpec.SetAttribute("usedb", "0");
             _SO_getSql(out sql, false);
@@ -128,7 +122,7 @@ public class cRuleInsDT : cRuleBase
             }
             getSpec_(ref xSpec, false, null, Enum_esExpUseFor.esExpUseForUnknow, false);
             //
-            xSpec = m_xDoc.CreateElement("spec");
+            xSpec = m_xmllUtil.CreateElement("spec");
             xSpecs.AppendChild(xSpec);
             xSpec.SetAttribute("usedb", "1");
             _SO_getSql(out sql, true);
@@ -140,7 +134,7 @@ public class cRuleInsDT : cRuleBase
             //
             if (!string.IsNullOrEmpty(ExecCond))
             {
-                XmlNode xCond = xSpecs.AppendChild(m_xDoc.CreateElement("cond"));
+                XmlNode xCond = xSpecs.AppendChild(m_xmllUtil.CreateElement("cond"));
                 xCond.InnerXml = _getCond(st, replaceDtName, replaceFldNames);
             }
             return xSpecs.OuterXml;
@@ -272,7 +266,7 @@ public class cRuleInsDT : cRuleBase
         {
             // 获取单个字段设定sql
             _ParseExpression(ref m_oAllExpr, it.Expr, it.BaseType, ref sqlSpec, ref bHasGrp, ref xspc);
-            xFld = m_xDoc.CreateElement("fld");
+            xFld = m_xmllUtil.CreateElement("fld");
             xFld.SetAttribute("finalSql", sqlSpec);
             // 填充expSpec
             xFld.AppendChild(xspc);
@@ -443,7 +437,7 @@ public class cRuleInsDT : cRuleBase
                 desc = desc + sCrt + sAttach;
             }
             //
-            XmlElement xdesc = m_xDoc.CreateElement("desc");
+            XmlElement xdesc = m_xmllUtil.CreateElement("desc");
             xdesc.SetAttribute("txt", desc);
             if (!string.IsNullOrEmpty(sDt))
             {

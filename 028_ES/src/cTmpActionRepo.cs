@@ -4,17 +4,7 @@ using System.Linq;
 using System.Data;
 
 using CLDBCommon;
-using CodeEngineService;
-using CodeFSMgr_DM;
-using CodeFSMgr;
-using codebasecommon;
-using codeeasyweborg;
-using ESCloudUnit;
-using CodeBSMgr;
-using CodeESFlow;
-using ServerOpComponent;
 using System.Xml;
-using EntityCmpnt;
 
 /// <summary>
 /// Stores the actions bound to one template as rows of ES_TmpAction keyed by RtId. The whole set

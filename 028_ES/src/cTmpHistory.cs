@@ -5,9 +5,6 @@ using System.Xml;
 using System.IO;
 
 using CLDBCommon;
-using CLDBOPBase;
-using codebasecommon;
-using codeeasyweborg;
 
 /// <summary>
 /// One stored version of a template: its file and CSS kept as blobs under an Id, tied to the
@@ -23,7 +20,7 @@ public class cTmpHistory : BOItem
     /// Called after a successful insert. Marking ExistsInDB makes the next Save update this row
     /// instead of inserting a new one.
     /// </summary>
-    internal override void __SaveExtInf2()
+    internal override void __n280381b4c8703632d91e387f()
     {
         m_iOldid = Id;
         ExistsInDB = true;
@@ -196,7 +193,7 @@ public class cTmpHistoryRepo:BOSet
         }
         // Runs only after Add succeeded, so a failed insert leaves ExistsInDB false and the next
         // Save inserts again.
-        history.__SaveExtInf2();
+        history.__n280381b4c8703632d91e387f();
     }
     private void UpdTmpHistory(cTmpHistory history)
     {

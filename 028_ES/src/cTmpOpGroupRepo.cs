@@ -1,9 +1,6 @@
 using System;
 
 using CLDBCommon;
-using codebasecommon;
-using codeeasyweborg;
-using CLDBOPBase;
 
 
 /// <summary>
@@ -15,7 +12,7 @@ public class cTmpOpGroup : BOItem
     public string RtId = "";
     public int OpGroupId = 0;
     internal int m_iOldOpGroupId = 0;
-    internal override void __SaveExtInf2()
+    internal override void __n280381b4c8703632d91e387f()
     {
         m_iOldOpGroupId = OpGroupId;
         ExistsInDB = true;

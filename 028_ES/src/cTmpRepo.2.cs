@@ -1,11 +1,9 @@
 using System;
 using CLDBCommon;
 using Newtonsoft.Json;
-using CLDBCommon.CLConvert;
 using System.Collections.Concurrent;
 
 using System.Drawing;
-using ESEnum.Index;
 
 public partial class cTmpRepo : cBORepo
 {        

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using CLESControlMB.Cores;
 using System.Text.RegularExpressions;
 
 /// <summary>
@@ -10,7 +9,7 @@ using System.Text.RegularExpressions;
 
 public partial class cTmpRepo:cBORepo
 {
-    cx dataRefMgr = new cx();
+    ESDataRef dataRefMgr = new ESDataRef();
 
     void SetPropValues(cTmp x)
     {
@@ -559,14 +558,14 @@ public partial class cTmpRepo:cBORepo
             foreach (Enum_DataRef_RefType key in relas1.Keys)
             {
                 rela = relas1[key];
-                dataRefMgr.cew(key, x.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields,"");
+                dataRefMgr.SetDataRef(key, x.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields,"");
             }
             // ACL relations are keyed by an integer, which is recorded as the referencing id, with
             // the template id passed as the owner. This map is filled only when withAcl is true.
             foreach (int key in relas2.Keys)
             {
                 rela = relas2[key];
-                dataRefMgr.cew(Enum_DataRef_RefType.eRefInCustomQry, key.ToString(), rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields,x.RtId);
+                dataRefMgr.SetDataRef(Enum_DataRef_RefType.eRefInCustomQry, key.ToString(), rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields,x.RtId);
             }
 
             //索引
@@ -577,7 +576,7 @@ public partial class cTmpRepo:cBORepo
                 Pubfunc.f_appItemToList(match[i].Groups[1].Value, ref rela.RelaRtts, ",", false);
                 Pubfunc.f_appItemToList(match[i].Groups[2].Value, ref rela.RelaRtfs, ",", false);
             }
-            dataRefMgr.cew(Enum_DataRef_RefType.eRefInSummary, x.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, "");
+            dataRefMgr.SetDataRef(Enum_DataRef_RefType.eRefInSummary, x.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, "");
 
             //数据锁定
             if(x.LockExpSpec != x.bci)

@@ -7,7 +7,7 @@ using System.Xml;
 public partial class cTmpRepo : cBORepo
 {
 
-    private cx dataRef;
+    private ESDataRef dataRef;
 
     private static string EscapeSqlText(string value)
     {
@@ -620,7 +620,7 @@ public partial class cTmpRepo : cBORepo
                 rela = col[key];
                 // Reference rows are written inside the same transaction as the ACL update, so
                 // they commit or roll back together.
-                dataRef.cew(Enum_DataRef_RefType.eRefInCustomQry, key.ToString(), rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, x.RtId);
+                dataRef.SetDataRef(Enum_DataRef_RefType.eRefInCustomQry, key.ToString(), rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, x.RtId);
             }
             return CommitTrans(ref bDid);
         }
@@ -961,11 +961,11 @@ public partial class cTmpRepo : cBORepo
             {
                 ThrowError(cRuleBaseRepo.ErrInfo);
             }
-            dataRef.cew(Enum_DataRef_RefType.eRefInLockExp, rtId, "", "", "", "", "");
-            dataRef.cew(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, "", "", "", "", "");
-            dataRef.cew(Enum_DataRef_RefType.eRefInHidExp, rtId, "", "", "", "", "");
+            dataRef.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, rtId, "", "", "", "", "");
+            dataRef.SetDataRef(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, "", "", "", "", "");
+            dataRef.SetDataRef(Enum_DataRef_RefType.eRefInHidExp, rtId, "", "", "", "", "");
             //自定义查询所涉及的表的变化也记录下来
-            dataRef.cew(Enum_DataRef_RefType.eRefInCustomQry, "", "", "", "", "", rtId);
+            dataRef.SetDataRef(Enum_DataRef_RefType.eRefInCustomQry, "", "", "", "", "", rtId);
             ESRtTableRepo eSRtTableRepo = new ESRtTableRepo();
             // This repository joins the raw connection rather than the repository transaction
             // wrapper, unlike the others.

@@ -2,9 +2,6 @@ using System;
 using System.Collections.Generic;
 using CLDBCommon;
 using System.IO;
-using ESTypeInfo;
-using ESLogic;
-using CLSysCommon;
 
 public partial class cTmpRepo : cBORepo
 {
@@ -217,7 +214,7 @@ public partial class cTmpRepo : cBORepo
 
         // Relation updates are joined to the current transaction, so they are committed together
         // with the rule columns.
-        cx x = new cx();
+        ESDataRef x = new ESDataRef();
         x.JoinTrans(m_oDba);
 
         cRuleChgFormState frmState = new cRuleChgFormState();
@@ -259,7 +256,7 @@ public partial class cTmpRepo : cBORepo
                 // The date dependence is stored as 1 or 0.
                 MainTable.SetFldValue("LockDependDate", (frmState.TimeRelated ? 1 : 0), i);
 
-                x.cew(Enum_DataRef_RefType.eRefInLockExp, rtId, frmState.Rela.RelaRtts, frmState.Rela.RelaRtfs, frmState.Rela.RelaDataTables, frmState.Rela.RelaDataFields, "");
+                x.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, rtId, frmState.Rela.RelaRtts, frmState.Rela.RelaRtfs, frmState.Rela.RelaDataTables, frmState.Rela.RelaDataFields, "");
             }
             //lock delete
             if (MainTable.GetFldValue<int>("IfLockDeleteByExp", i) == 1)
@@ -286,7 +283,7 @@ public partial class cTmpRepo : cBORepo
                 MainTable.SetFldValue("LockDeleteExpSpec", sp, i);
                 MainTable.SetFldValue("LockDeleteDependDate", (frmState.TimeRelated ? 1 : 0), i);
 
-                x.cew(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, frmState.Rela.RelaRtts, frmState.Rela.RelaRtfs, frmState.Rela.RelaDataTables, frmState.Rela.RelaDataFields, "");
+                x.SetDataRef(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, frmState.Rela.RelaRtts, frmState.Rela.RelaRtfs, frmState.Rela.RelaDataTables, frmState.Rela.RelaDataFields, "");
             }
             //hide
             if (MainTable.GetFldValue<int>("IfHidByExp",i) ==1)
@@ -313,7 +310,7 @@ public partial class cTmpRepo : cBORepo
                 MainTable.SetFldValue("HidExpSpec", sp, i);
                 MainTable.SetFldValue("HidDependDate", (frmState.TimeRelated ? 1 : 0), i);
 
-                x.cew(Enum_DataRef_RefType.eRefInHidExp, rtId, frmState.Rela.RelaRtts, frmState.Rela.RelaRtfs, frmState.Rela.RelaDataTables, frmState.Rela.RelaDataFields, "");
+                x.SetDataRef(Enum_DataRef_RefType.eRefInHidExp, rtId, frmState.Rela.RelaRtts, frmState.Rela.RelaRtfs, frmState.Rela.RelaDataTables, frmState.Rela.RelaDataFields, "");
             }
         }
         //update to db

@@ -4,7 +4,7 @@ public partial class cTmpRepo : cBORepo
 {
 
     private IDBAccessor dbAccessor;
-    private cx Helper = new cx();
+    private ESDataRef Helper = new ESDataRef();
 
     public cTmpRepo() { }
     public cTmpRepo(CESTypeConnState connState, string dbcSourceKey = "", string localDbKey = "") {

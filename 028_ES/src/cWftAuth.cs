@@ -1,6 +1,5 @@
 using System;
 using CLDBCommon;
-using CLDBCommon.CRuleComn;
 using System.Xml;
 
 

@@ -1183,7 +1183,7 @@ public class cWorkItemRepo :BOSet
         string workItemIds = "";
         while (!rs.eof)
         {
-            Pubfunc.f_appItemToList("'" + SqlHelper.gqw(rs.get_fieldsText(0)) + "'", ref workItemIds);
+            Pubfunc.f_appItemToList("'" + SqlHelper._insteadQuotes(rs.get_fieldsText(0)) + "'", ref workItemIds);
             rs.MoveNext();
         }
         sql = "delete {0} from ES_WorkItem wi where wi.WiId in (" + workItemIds +") "
@@ -1372,7 +1372,7 @@ public class cWorkItemRepo :BOSet
             sql = "select 1 from ES_WorkItem where WiId='{0}'";
         else
             sql = "select 1 from ES_WorkItem with (rowlock,updlock) where WiId='{0}'";
-        sql = string.Format(sql, SqlHelper.gqw(wiId));
+        sql = string.Format(sql, SqlHelper._insteadQuotes(wiId));
         m_oDba.ExecSql(ref sql, paras);
         // Each dialect raises a database error carrying message 53121 when the item is in State 2.
         // The id and the message are quoted with gqw before being embedded.
@@ -1397,7 +1397,7 @@ public class cWorkItemRepo :BOSet
         {
             sql = "select 1 from ES_WorkItem with(rowlock,updlock) where state=2 and WiId='{0}'; if @@rowcount>0 raiserror(N'{1}',11,1)";
         }; 
-        sql = string.Format(sql, SqlHelper.gqw(wiId), SqlHelper.gqw(this.GetErrMsg(53121)));
+        sql = string.Format(sql, SqlHelper._insteadQuotes(wiId), SqlHelper._insteadQuotes(this.GetErrMsg(53121)));
         m_oDba.ExecSql(ref sql, paras);
     }
     /// <summary>
@@ -1573,10 +1573,10 @@ public class cWorkItemRepo :BOSet
             // yet, so completing an item twice adds no duplicate ES_WiTodo_Done rows. The copy
             // must precede the delete below, or the users are lost.
             sql = "insert into ES_WiTodo_Done(WiId,UserId) select WiId,UserId from ES_WiTodo where WiId='{0}' and not exists(select 1 from ES_WiTodo_Done where WiId='{0}')";
-            sql = string.Format(sql, SqlHelper.gqw(wiId));
+            sql = string.Format(sql, SqlHelper._insteadQuotes(wiId));
             m_oDba.ExecSql(ref sql, paras, null);
             sql = "delete from ES_WiTodo where WiId='{0}'";
-            sql = string.Format(sql, SqlHelper.gqw(wiId));
+            sql = string.Format(sql, SqlHelper._insteadQuotes(wiId));
             m_oDba.ExecSql(ref sql, paras, null);
             ESImQ imQ = new ESImQ();
             imQ.JoinTrans(this);
@@ -1648,8 +1648,8 @@ public class cWorkItemRepo :BOSet
         Pubfunc.f_appItemToList(subWiId, ref wi.subWi);
         string sql = "";
         cESParams paras = new cESParams();
-        string wiIdQ = SqlHelper.gqw(wi.WiId);
-        string subWiIdQ = SqlHelper.gqw(subWiId);
+        string wiIdQ = SqlHelper._insteadQuotes(wi.WiId);
+        string subWiIdQ = SqlHelper._insteadQuotes(subWiId);
         sql = "insert into ES_VWiGroup(WiId,SubWiId) select '{0}','{1}' where not exists(select 1 from ES_VWiGroup where wiId='{0}' and SubWiId='{1}')";
         sql = string.Format(sql, wiIdQ, subWiIdQ);
         m_oDba.ExecSql(ref sql, paras, null);

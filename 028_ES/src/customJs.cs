@@ -979,7 +979,7 @@ public class ESOAuthTokenRepo : BOSet
         MainTable.SetFldValue("AuthRequestContext", t.AuthRequestContext, rowNo, false, null, Enum_FldValueState.normal, true, false);
     }
 
-    public new void Connect(CLDBCommon.CESTypeConnState st, string otherDB = "", string localDbKey = "")
+    public new void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")
     {
         base.Connect(st, otherDB);
     }

@@ -17,5 +17,21 @@ namespace ClESRule
         kDataTypeNText = 8,
         kDataTypeComplex = 9,
         kDataTypeComplex_Char = 10,
+        // Other spellings the callers use for the same types.
+        eDataType_Null = kDataTypeNone,
+        esRTString = kDataTypeString,
+        Logic = kDataTypeLogic,
+        Logic_ = kDataTypeLogic,
+        Boolean = kDataTypeLogic,
+        esBoolExpr = kDataTypeLogic,
+        esCondition = kDataTypeLogic,
+        esRTBool = kDataTypeLogic,
+        esDataTypeBool = kDataTypeLogic,
+        esRuleDataTypeBool = kDataTypeLogic,
+        eDataType_Logical = kDataTypeLogic,
+        esRuleConditionExpDataType = kDataTypeLogic,
+        eValueExpr = kDataTypeVar,
+        eCompExpr = kDataTypeComplex,
+        esRdtSqlExpr = kDataTypeComplex,
     }
 }

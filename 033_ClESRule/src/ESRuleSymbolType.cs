@@ -30,6 +30,30 @@ namespace ClESRule
         kMinusOperator = 25,
         kIsNullOperator = 26,
         kFuncSymbol = 27,
-        kSubSelect = 28
+        kSubSelect = 28,
+        // Other spellings the callers use for the same symbols.
+        esDataField = kDataFieldSymbol,
+        esInputVariable = kInputSymbol,
+        esUIInputVariable = kInputSymbol,
+        esSysVariable = kSysvarSymbol,
+        esUserVariable = kSysvarUserSymbol,
+        esThisFormVariable = kFormFieldSymbol,
+        esRealTempTable = kTempFieldSymbol,
+        PlusMinus = kSumOperator,
+        MultDiv = kMulticationOperator,
+        Concat = kComposeStrOperator,
+        Comparision = kComparisonOperator,
+        ParentheseComma = kSplitSymbol,
+        Function = kFuncSymbol,
+        // Function classes and node kinds that only the callers name.
+        DateDiff = 29,
+        YrMthDiff = 30,
+        BackupType = 31,
+        StringBeginWith = 32,
+        DateCurVer = 33,
+        Expr = 34,
+        esGroupFunc = 35,
+        esTextVariable = 36,
+        esSysOperator = 37
     }
 }

@@ -1,9 +1,5 @@
 using CLDBCommon;
-using RACDatabase;
-using CLDBInterFace;
-using CLDBIntOraLib;
 using System.Data.OleDb;
-using CLDBCheckElem;
 
 public abstract class BOSet1 : BOSet
 {

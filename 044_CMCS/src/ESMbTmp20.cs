@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using ESCore3.Func;
-using ESCore3.XText;
 
 /// <summary>
 /// Template data for one page: its rtId, title and the template tables filled from the page's form

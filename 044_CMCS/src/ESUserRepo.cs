@@ -1,12 +1,9 @@
 using System.Xml.Serialization;
 using Newtonsoft.Json.Linq;
 using System.Security.Cryptography;
-using Vanaware;
 using NM = NM2007.CellPositionManagement;
-using CDUtils;
 using Newtonsoft.Json;
 using System.Net.Mail;
-using NM2007;
 
 /// <summary>
 /// 用户操作

@@ -1,9 +1,9 @@
 using System.Collections.Generic;
 using CLDBCommon;
-using ESCore3.XText;
 
 public class MbFuncs : ESBaseObj
 {
+    public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
     private Dictionary<int, MbFuncInfo> pFuncInfo;
     private List<MbFuncInfo> funcInfo;
     private List<MbFuncInfo> recentUseInfo;

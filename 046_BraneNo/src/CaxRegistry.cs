@@ -110,7 +110,8 @@ internal static class CaxRegistry
          };
 
         //dllversion<-->text[autocad]
-        acadVersionNames = new Dictionary<string, string> //registry key name --> AutoCAD 年
+        // Registry key names compare without regard to case, as the registry does.
+        acadVersionNames = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase) //registry key name --> AutoCAD 年
                {
                    {"R16.0", "AutoCAD 2004"},
                   {"R16.1", "AutoCAD 2005"},
@@ -412,7 +413,7 @@ internal static class CaxRegistry
         }
         string path_start = Pubfunc.AssemblyDirectory;
         // For example, <assembly directory>\en\dd_3.xml for SolidWorks.
-        string path = string.Format(@"{0}\{1}\dd_{2}.xml", path_start, lang, appType.ToString());
+        string path = Path.Combine(path_start, lang, "dd_" + appType + ".xml");
         if (!File.Exists(path))
         {
             throw new Exception(path + " not exists.");

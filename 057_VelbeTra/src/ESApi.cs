@@ -17,6 +17,7 @@ using CLDBCommon;
 using System.Web.Services.Description;
 using System.Web.UI;
 
+#if DUPLICATE_COPY // 028_ES/src/ESUiOption.cs is the fuller copy
 /// <summary>
 /// User interface options for the to-do list, paging, home panels, mobile start page and login
 /// behaviour.
@@ -120,6 +121,7 @@ public class ESUiOption
         }
     }
 }
+#endif
 
 /// <summary>
 /// Company-wide settings record: contact data, fiscal year start, LDAP, SMS and e-mail

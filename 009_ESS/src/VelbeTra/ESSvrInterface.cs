@@ -3,7 +3,6 @@ using System.Runtime.InteropServices;
 
 using Newtonsoft.Json;
 
-using ESCore3.ESConn;
 using ESCore3.Public;
 using CoESOakLib;
 

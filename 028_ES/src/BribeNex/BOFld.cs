@@ -544,6 +544,16 @@ namespace BribeNex
 		}
 		
 		/// <summary>
+		/// Puts every row back to its baseline value, the reverse of Refresh.
+		/// </summary>
+		internal void Rollback()
+		{
+			for (int i = 0; i < m_listValue.Count && i < m_listOldValue.Count; i++)
+			{
+				m_listValue[i] = m_listOldValue[i];
+			}
+		}
+		/// <summary>
 		/// 将当前的值 制定为基准值，从而可以判断该值是否是新添加的值
 		/// 通常是在批量写入操作之后操作
 		/// 内部客户基本代码需要直接针对当前对象是否是新值进行判断的可以调用该方法，否则不必关心

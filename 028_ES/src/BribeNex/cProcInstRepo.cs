@@ -5,11 +5,8 @@ using System.Collections; // For ArrayList
 using System.Data.Common;
 using System.Reflection;
 using CLDBCommon;
-using ESCommon;
 using System.Web;
 
-namespace BribeNex
-{   
     public partial class cProcInstRepo : BOSet1
     {
         /// <summary>
@@ -1048,4 +1045,4 @@ namespace BribeNex
             }
         }
     }
-}
+

@@ -1,6 +1,4 @@
-using CDBCommon;
 using CE3Rule;
-using DBMain;
 using System;
 
 namespace CE3Rule
@@ -36,13 +34,13 @@ namespace CE3Rule
         {
             base.SetMainTable("ES_ImUser", "", "", "", "", "ESSystem");
 
-            base.AddFldInMain("ImId", (CLDBCommon.ESDataTypes)1, GetDisplayName(DBMain.Enum_DispName.ES_HomeInfo_Id), "", 50);
-            base.AddFldInMain("UType", (CLDBCommon.ESDataTypes)2, GetDisplayName(DBMain.Enum_DispName.ES_HomeInfo_Id));
-            base.AddFldInMain("AppId", (CLDBCommon.ESDataTypes)2, GetDisplayName(DBMain.Enum_DispName.ES_HomeInfo_Id));
-            base.AddFldInMain("ESUserId", (CLDBCommon.ESDataTypes)2, GetDisplayName(DBMain.Enum_DispName.ES_HomeInfo_Id));
-            base.AddFldInMain("Pwd", (CLDBCommon.ESDataTypes)1, GetDisplayName(DBMain.Enum_DispName.ES_HomeInfo_Id), "", 200);
+            base.AddFldInMain("ImId", (CLDBCommon.ESDataTypes)1, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 50);
+            base.AddFldInMain("UType", (CLDBCommon.ESDataTypes)2, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
+            base.AddFldInMain("AppId", (CLDBCommon.ESDataTypes)2, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
+            base.AddFldInMain("ESUserId", (CLDBCommon.ESDataTypes)2, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
+            base.AddFldInMain("Pwd", (CLDBCommon.ESDataTypes)1, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 200);
             base.AddFldInMain("PwdType", (CLDBCommon.ESDataTypes)2,"");
-            base.AddFldInMain("UpdTime", (CLDBCommon.ESDataTypes)4, GetDisplayName(DBMain.Enum_DispName.ES_HomeInfo_Id));
+            base.AddFldInMain("UpdTime", (CLDBCommon.ESDataTypes)4, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         }
 
         /// <summary>
@@ -57,7 +55,7 @@ namespace CE3Rule
             esm.AppId = MainTable.GetFldValue<int>("AppId", k, false);
             esm.ESUserId = MainTable.GetFldValue<int>("ESUserId", k, false);
             esm.Pwd_md5 = MainTable.GetFldValue<string>("Pwd", k, false);
-            esm.PwdType = (CDBCommon.CESEnum_PwdType)MainTable.GetFldValue<int>("PwdType", k, false);
+            esm.PwdType = (CESEnum_PwdType)MainTable.GetFldValue<int>("PwdType", k, false);
             return esm;
         }
         /// <summary>
@@ -85,7 +83,7 @@ namespace CE3Rule
             }
             catch (Exception ex)
             {
-                SetErr("Error in ESApplicationRepo.GetOne:" + ex.Message, CDBCommon.CESEnum_ErrType.Customed);
+                SetErr("Error in ESApplicationRepo.GetOne:" + ex.Message, CESEnum_ErrType.Customed);
                 return null;
             }
         }

@@ -1,6 +1,4 @@
-using CDBCommon;
 using CE3Rule;
-using DBMain;
 using System;
 using System.IO;
 
@@ -43,7 +41,7 @@ namespace CE3Rule
         /// <summary>
         /// Keeps the task id as loaded and marks the plan as already stored.
         /// </summary>
-        internal override void OnGetData()
+        internal override void __n280381b4c8703632d91e387f()
         {
             RecTaskId = TaskId;
             ExistsInDB = true;

@@ -10,10 +10,7 @@ using System.Data.OleDb;
 using System.Data.Odbc;
 using System.Data.SqlTypes;
 using System.Data.Common;
-using CLEnDeCode;
 using CLNetSF;
-using CLGFPub;
-using CLArithmetic;
 
 
 
@@ -26,7 +23,7 @@ using CLArithmetic;
 
 namespace CLDBCOMMON
 {
-    public class IDBMSqlServer : CLDBCommon.IDBM20
+    public class IDBMSqlServer : IDBM20
     {
         /// <summary>
         /// 初始化
@@ -239,7 +236,7 @@ namespace CLDBCOMMON
                 // SqlHelper before it is executed.
                 if (this.DBOnWindows(true))
                 {
-                    sSql = SqlHelper.ExecSqlCmd(SqlHelper.gqw(sSql));
+                    sSql = SqlHelper.ExecSqlCmd(SqlHelper._insteadQuotes(sSql));
                 }
 
                 // RESTORE needs exclusive access to the database. Sessions on the target database
@@ -508,7 +505,7 @@ namespace CLDBCOMMON
                 // Over ODBC on Windows, the statement is wrapped the same way as in RestoreDB.
                 if (this.DBOnWindows(true))
                 {
-                    sSql = SqlHelper.ExecSqlCmd(SqlHelper.gqw(sSql));
+                    sSql = SqlHelper.ExecSqlCmd(SqlHelper._insteadQuotes(sSql));
                 }
                 bool bln = m_oDba.ExecSql(ref sSql);
                 if (!bln)

@@ -1,7 +1,6 @@
 using System;
 using System.Xml;
 using System.IO;
-using CLDBCommon.CAXForm;
 using ESBasic.ObjectManagement;
 
 namespace CLDBCommon
@@ -225,11 +224,11 @@ namespace CLDBCommon
             this.OpType = CESEnum_opType.opOperator;
         }
 
-        internal override void _ConvertRefence()
+        internal override void __n280381b4c8703632d91e387f()
         {
             // The base conversion runs first, then the snapshot fields are taken from the current
             // public values.
-            base._ConvertRefence();
+            base.__n280381b4c8703632d91e387f();
 
             // Copies the current id and the lock, delete-lock and hide expression texts and specs
             // into their internal twins; calling it again overwrites the earlier snapshot.

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using CLDBCommon;
-using CLLib_x64;
 using System.Xml;
 using System.Data;
 using System.IO;
@@ -11,8 +10,6 @@ using System.Net;
 using System.Runtime.ConstrainedExecution;
 using NPOI.HSSF.UserModel;
 using Newtonsoft.Json;
-using CLRuleEngine_x64;
-using ESCore._libs.CoESWrap.CoESWrap;
 
 namespace CLESBIEngine_x64
 {

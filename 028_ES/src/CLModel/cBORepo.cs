@@ -11,7 +11,7 @@ namespace CLModel
     /// saves, lists, reorders and copies them. Every public method clears the shared table values
     /// first, so one instance works on one request at a time.
     /// </summary>
-    public class cBORepo : BO.BOSet
+    public class cBORepo : BOSet
     {
 
         #region 对象的生成与释放
@@ -289,8 +289,8 @@ namespace CLModel
         /// </summary>
         protected void _GetBO_Acl(ref cBO x, int objId = 0)
         {
-            BO.BOTable ta = SubTable("ES_Acl");
-            BO.BOTable tad = SubTable("ES_AclDept");
+            BOTable ta = SubTable("ES_Acl");
+            BOTable tad = SubTable("ES_AclDept");
             cBOAci aci = null;
             int i;
             string s = "";
@@ -394,7 +394,7 @@ namespace CLModel
         /// </summary>
         private void _GetBO_DesignAcl(ref cBO x)
         {
-            BO.BOTable ta = null;
+            BOTable ta = null;
             ta = SubTable("ES_DesignAcl");
             cBODesignAci aci = null;
 
@@ -506,9 +506,9 @@ namespace CLModel
         /// </summary>
         protected void _SetBO_Acl(cBO x)
         {
-            BO.BOTable ta = SubTable("ES_Acl");
+            BOTable ta = SubTable("ES_Acl");
             var bgRow = ta.RecordNum;
-            BO.BOTable tad = SubTable("ES_AclDept");
+            BOTable tad = SubTable("ES_AclDept");
             var dBgRow = tad.RecordNum;
             string[] s;
             int j = 0;
@@ -587,11 +587,11 @@ namespace CLModel
         /// </summary>
         protected void _SetBO_Acl(cBOAci x, int userOrRoleId, bool byUser, int authId, int index)
         {
-            BO.BOTable ta = SubTable("ES_Acl");
+            BOTable ta = SubTable("ES_Acl");
 
             ta.SetFldValue("AuthId", authId, index, false, null, Enum_FldValueState.normal, true, false, true);
             // hkk holds the object id of the grant, as CopyAuth sets it.
-            ta.SetFldValue("ObjId", x.hkk, index, false, null, Enum_FldValueState.normal, true, false, true);
+            ta.SetFldValue("ObjId", x.ObjId, index, false, null, Enum_FldValueState.normal, true, false, true);
             ta.SetFldValue("AuthBy", x.AuthBy, index, false, null, Enum_FldValueState.normal, true, false, true);
             // For a user copy the target becomes UserId and RoleId is carried over. For a role
             // copy the target becomes RoleId and UserId is carried over.
@@ -640,7 +640,7 @@ namespace CLModel
             ta.SetFldValue("RelaDoc", x.RelaDoc, index, false, null, Enum_FldValueState.normal, true, false, true);
             ta.SetFldValue("BatchUpd", x.BatchUpd, index, false, null, Enum_FldValueState.normal, true, false, true);
 
-            BO.BOTable tad = SubTable("ES_AclDept");
+            BOTable tad = SubTable("ES_AclDept");
             string[] s = null;
 
             // Department rows are added only for role copies. CopyAuth sets DeptScope to 0 on user
@@ -651,7 +651,7 @@ namespace CLModel
                 var bgRow = tad.RecordNum;
                 for (int j = 0; j < s.Length; j++)
                 {
-                    tad.SetFldValue("ObjId", x.hkk, bgRow + j, false, null, Enum_FldValueState.normal, true, false, true);
+                    tad.SetFldValue("ObjId", x.ObjId, bgRow + j, false, null, Enum_FldValueState.normal, true, false, true);
                     tad.SetFldValue("AuthId", authId, bgRow + j, false, null, Enum_FldValueState.normal, true, false, true);
                     tad.SetFldValue("DeptId", int.Parse(s[j]), bgRow + j, false, null, Enum_FldValueState.normal, true, false, true);
                 }
@@ -664,9 +664,9 @@ namespace CLModel
         /// </summary>
         protected void _SetBO_CopyAcl(cBOAcl acl, int newObjId)
         {
-            BO.BOTable ta = SubTable("ES_Acl");
+            BOTable ta = SubTable("ES_Acl");
             var bgRow = ta.RecordNum;
-            BO.BOTable tad = SubTable("ES_AclDept");
+            BOTable tad = SubTable("ES_AclDept");
             var dBgRow = tad.RecordNum;
             string[] s;
             int k;
@@ -743,7 +743,7 @@ namespace CLModel
         /// </summary>
         private void _SetBO_DesignAcl(cBO x)
         {
-            BO.BOTable ta = SubTable("ES_DesignAcl");
+            BOTable ta = SubTable("ES_DesignAcl");
             var bgRow = ta.RecordNum;
 
             int row = 0;
@@ -957,7 +957,7 @@ namespace CLModel
             // A positive UserId narrows the list through the view of objects granted to that user.
             if (filter.UserId > 0)
             {
-                BO.BOTable tv = SubTable("ES_v_BOAclUser");
+                BOTable tv = SubTable("ES_v_BOAclUser");
                 tv.SetFilter("UserId",filter.UserId);
             }
 
@@ -1009,7 +1009,7 @@ namespace CLModel
 
             if (filter.UserId != 0)
             {
-                BO.BOTable tv = SubTable("ES_DesignAcl");
+                BOTable tv = SubTable("ES_DesignAcl");
                 tv.SetFilter("UserId", filter.UserId);
                 tv.SetFilter("Dgn", 1);
             }
@@ -1043,7 +1043,7 @@ namespace CLModel
         public bool UpdateOrder(cBOs list)
         {
             ClearValuesAndFilter();
-            BO.BOTable tm = MainTable;
+            BOTable tm = MainTable;
             cBO x = null;
             string s = "";
 
@@ -1102,7 +1102,7 @@ namespace CLModel
 
             // Grants of the source and of all targets are loaded in one query. Targets are needed
             // to know what they already have.
-            BO.BOTable ta = SubTable("ES_Acl");
+            BOTable ta = SubTable("ES_Acl");
             string ids;
             if (byUser)
             {
@@ -1143,7 +1143,7 @@ namespace CLModel
                     aci = new cBOAci();
 
                     aci.AuthId = ta.GetFldValue<int>("AuthId", i);
-                    aci.hkk = ta.GetFldValue<int>("ObjId", i);
+                    aci.ObjId = ta.GetFldValue<int>("ObjId", i);
                     aci.AuthBy = ta.GetFldValue<int>("AuthBy", i);
                     aci.UserId = ta.GetFldValue<int>("UserId", i);
                     aci.UserName = ta.GetFldValue<string>("UserName", i);
@@ -1213,7 +1213,7 @@ namespace CLModel
                         {
                             dic.Add(aci.UserId, new cBOAcl());
                         }
-                        dic[aci.UserId].Add(aci.hkk.ToString(), aci, aci.hkk);
+                        dic[aci.UserId].Add(aci.ObjId.ToString(), aci, aci.ObjId);
                     }
                     else
                     {
@@ -1221,7 +1221,7 @@ namespace CLModel
                         {
                             dic.Add(aci.RoleId, new cBOAcl());
                         }
-                        dic[aci.RoleId].Add(aci.hkk.ToString(), aci, aci.hkk);
+                        dic[aci.RoleId].Add(aci.ObjId.ToString(), aci, aci.ObjId);
                     }
                 }
             }
@@ -1261,7 +1261,7 @@ namespace CLModel
                     // The grant is queued only when the target has no grant yet on the same
                     // object. Example: source on objects 7 and 9, targets "21,22", 21 already on
                     // 7: 21 gets 9, and 22 gets 7 and 9, so c = 3.
-                    if (!(l2_0 != null && l2_0.ContainsId(aci2.hkk)))
+                    if (!(l2_0 != null && l2_0.ContainsId(aci2.ObjId)))
                     {
                         if (!dicNew.ContainsKey(int.Parse(s2)))
                         {
@@ -1269,7 +1269,7 @@ namespace CLModel
                         }
                         // The key joins target and object id. The same cBOAci is queued for every
                         // target that needs it.
-                        dicNew[int.Parse(s2)].Add(s2 + aci2.hkk.ToString(), aci2, 0);
+                        dicNew[int.Parse(s2)].Add(s2 + aci2.ObjId.ToString(), aci2, 0);
                         c++;
                     }
                 }

@@ -1,6 +1,4 @@
 using CLDBCommon;
-using CLEnDeCode;
-using CLGFPub;
 
 
 

@@ -1,11 +1,4 @@
 using CLDBCommon;
-using ClESRecordsetWs;
-using ClESRecordsetWs.Doc;
-using ClESRecordsetWs.Doc.RuleDesigner;
-using ClESRecordsetWs.ListExtraRela;
-using ClESRecordsetWs.ListQry;
-using ClESRecordsetWs.PluginLogic;
-using ESBaseGlobal;
 using System;
 using System.Collections.Generic;
 using System.Xml;
@@ -302,8 +295,8 @@ namespace ClESDataWs
         #endregion
 
         #region Public Methods
-        ESStdListFilterRepo mStdFilterRepo = new ESStdListFilterRepo();
-        ESRefInDAField mRefRepo = new ESRefInDAField();
+        ESDataRef mStdFilterRepo = new ESDataRef();
+        ESDataRef mRefRepo = new ESDataRef();
         /// <summary>
         /// XmlResolver is null, so loading does not fetch external resources the XML refers to.
         /// </summary>
@@ -364,7 +357,7 @@ namespace ClESDataWs
                     return false;
                 }
                 //insert, update, delete - UserTables, RtFill, Dti, RtRc
-                if (!mRefRepo.UpdRefByRefId(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmf.RelaRtts, x.hmf.RelaRtfs, x.hmf.RelaDataTables, x.hmf.RelaDataFields))
+                if (!mRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmf.RelaRtts, x.hmf.RelaRtfs, x.hmf.RelaDataTables, x.hmf.RelaDataFields))
                 {
                     SetErr(mRefRepo.ErrInfo);
                     return false;
@@ -373,7 +366,7 @@ namespace ClESDataWs
                 bool bRet = CommitTrans(ref bNewTrans); //PrxCmmTrans
                 if (bRet)
                 {
-                    x.AcceptChanges();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 if (bRet)
                 {
@@ -478,7 +471,7 @@ namespace ClESDataWs
                 }
 
                 //更新Ref
-                if (!mRefRepo.UpdRefByRefId(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmf.RelaRtts, x.hmf.RelaRtfs, x.hmf.RelaDataTables, x.hmf.RelaDataFields))
+                if (!mRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmf.RelaRtts, x.hmf.RelaRtfs, x.hmf.RelaDataTables, x.hmf.RelaDataFields))
                 {
                     SetErr(mRefRepo.ErrInfo);
                     return false;
@@ -486,7 +479,7 @@ namespace ClESDataWs
 
 
                 //报表填报要素
-                if (!mStdFilterRepo.RefreshFilterRefInfo(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+                if (!mStdFilterRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
                 {
                     SetErr(mStdFilterRepo.ErrInfo);
                     return false;
@@ -495,7 +488,7 @@ namespace ClESDataWs
                 bool bRet = CommitTrans(ref bNewTrans); //调用PrxCmmTrans
                 if (bRet)
                 {
-                    x.AcceptChanges();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 if (bRet)
                 {
@@ -582,7 +575,7 @@ namespace ClESDataWs
                         x.ValidateAllDesigners_(m_oConnState, rtId, filter, replaceDtName, replaceFldNames);
                         spec = x.ExpSpec;
                         grpSpec = x.GrpSpec;
-                        mRefRepo.UpdRefByRefId(Enum_DataRef_RefType.eRefInStdFilter, x.Id.ToString(), x.hmf.RelaRtts, x.hmf.RelaRtfs, x.hmf.RelaDataTables, x.hmf.RelaDataFields, rtfId.ToString());
+                        mRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, x.Id.ToString(), x.hmf.RelaRtts, x.hmf.RelaRtfs, x.hmf.RelaDataTables, x.hmf.RelaDataFields, rtfId.ToString());
                     }
                     tb.SetFldValue("FilterSpec", spec, i);
                     tb.SetFldValue("FilterSpecListGrp", grpSpec, i);
@@ -620,12 +613,12 @@ namespace ClESDataWs
                 }
                 // Empty lists remove every reference of this list, both as a list and through its
                 // report filters.
-                if (!mRefRepo.UpdRefByRefId(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", ""))
+                if (!mRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", ""))
                 {
                     SetErr(mRefRepo.ErrInfo);
                     return false;
                 }
-                if (!mRefRepo.UpdRefByRefId(Enum_DataRef_RefType.eRefInStdFilter, id.ToString(), "", "", "", ""))
+                if (!mRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, id.ToString(), "", "", "", ""))
                 {
                     SetErr(mRefRepo.ErrInfo);
                     return false;
@@ -1126,7 +1119,7 @@ namespace ClESDataWs
                     ThrowError(MainTable.ErrInfo);
                 }
                 //报表填报要素
-                if (!mStdFilterRepo.RefreshFilterRefInfo(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+                if (!mStdFilterRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
                 {
                     ThrowError(mStdFilterRepo.ErrInfo);
                 }

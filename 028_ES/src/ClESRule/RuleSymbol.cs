@@ -1,15 +1,9 @@
 using System.Web;
 
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Db;
 using ESBasic.ObjectManagement;
-using ESBasic.CheckNail;
-using ESBasic.MathEx;
-using ESBasic.Timing;
 
 using System.Web.Services;
-using ESBasic.Logger;
 
 namespace ClESRule
 {

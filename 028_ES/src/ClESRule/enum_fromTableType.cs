@@ -1,13 +1,6 @@
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Db;
-using ESBasic.Helpers;
 using ESBasic.Formula;
-using ESBasic.MathEx;
-using ESBasic.CheckNail;
 using ESBasic.ObjectManagement;
-using ESBasic.ObjectManagement.Managers;
-using ESBasic.DateTimeEx;
 
 using ESBasic.RuleConfigExp;
 

@@ -1,6 +1,5 @@
 using System;
 
-using CLDBCommonClass;
 
 namespace CoagentV3
 {

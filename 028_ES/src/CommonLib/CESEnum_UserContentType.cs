@@ -2,6 +2,7 @@ using CommonLib;
 
 namespace CommonLib
 {
+#if DUPLICATE_COPY // CLDBCommon's copy (from 030) is built
     /// <summary>
     /// Values are explicit; new content types go after Dashboard (4).
     /// </summary>
@@ -13,5 +14,6 @@ namespace CommonLib
         qry = 3,
         Dashboard = 4
     }
+#endif
 
 }

@@ -64,7 +64,8 @@ namespace CommonLib
         CaxWirterUnknow=0,
         CaxWriterCAD,
         CaxWriterProe,
-        CaxWriterSolidWorks
+        CaxWriterSolidWorks,
+        unknown = CaxWirterUnknow,
     }
 
     /// <summary>
@@ -153,12 +154,14 @@ namespace CommonLib
         Failed = 3
     };
 
+#if DUPLICATE_COPY // CLDBCommon's copy is built
     public enum CesEnum_DBCompatibilityMode
     {
         NotGet = 0,
         Oracle = 1,
         MySql = 2
     };
+#endif
 
     public enum ENum_RCNoticeState
     {

@@ -67,6 +67,7 @@ namespace CommonLib
         opOperator,
         opDisplay
     };
+#if DUPLICATE_COPY // CLDBCommon's copy (from 030) is built
     public enum CESEnum_objType  // 对象类型
     {
         objUnknown=0,
@@ -79,6 +80,7 @@ namespace CommonLib
         objDashBoard = 8,
         objMbMenu// 手机菜单模块
     };
+#endif
     /// <summary>
     /// The odd comma placement does not change anything: ldapUser is 3.
     /// </summary>
@@ -374,7 +376,8 @@ namespace CommonLib
         none = 0,
         tableName = 1,
         viewName = 2,
-        tableAlias
+        tableAlias,
+        fldPrefixNone = none,
     }
 
     // 自动修复数据删除类型
@@ -442,7 +445,8 @@ namespace CommonLib
         CesWithin3days = 9,
         CesWithin2weeks = 10,
         CesWithin2months = 11,
-        CesWithin6months = 12
+        CesWithin6months = 12,
+        NotDateValue = -1,
     }
 
 }

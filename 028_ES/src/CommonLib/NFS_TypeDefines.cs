@@ -3,6 +3,7 @@ using CommonLib;
 
 namespace CommonLib
 {
+#if DUPLICATE_COPY // CLDBCommon's copy (from 030) is built
     /// <summary>
     /// Marked Serializable so the struct can be copied across process or session boundaries;
     /// renaming or removing fields changes its serialized form.
@@ -27,7 +28,9 @@ namespace CommonLib
         public string fsAppId;
 
     }
+#endif
     
+#if DUPLICATE_COPY // CLDBCommon's copy (from 030) is built
     /// <summary>
     /// Serializable for the same reason as the client info struct; field names form part of what is
     /// stored or sent.
@@ -71,4 +74,5 @@ namespace CommonLib
       public DateTime authTokenExpire;
       public int userLinkId;
     };
+#endif
 }

@@ -1,5 +1,4 @@
 using CLModel;
-using CLBusiness;
 
 namespace ECLBO
 {

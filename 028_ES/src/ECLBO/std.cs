@@ -6,11 +6,8 @@ using System.DirectoryServices.Protocols;
 using System.DirectoryServices;
 
 using CLModel;
-using CESDB;
 using CLDBCommon;
-using CLLicServer;
 
-using CLBusiness;
 
 namespace ECLBO
 {

@@ -1,6 +1,5 @@
 using CLDBCommon;
 using ESBasic;
-using LjTHBjcFDNqTGerLKalF;
 
 namespace ES
 {

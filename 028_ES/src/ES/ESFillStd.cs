@@ -57,7 +57,7 @@ namespace ES
             }
             if(!string.IsNullOrEmpty(  DtFilter))
             {
-                DtFilter = ES.RulePubFunc.ReplaceNameInExpr(DtFilter, realToAlias, relaToReal);
+                DtFilter = RulePubFunc.ReplaceNameInExpr(DtFilter, realToAlias, relaToReal);
             }
         }
 
@@ -72,7 +72,7 @@ namespace ES
         /// <summary>
         /// 下拉数据类型
         /// </summary>
-        public CESEnum_StdType stdType = CESEnum_StdType.stdBlank;
+        public CESEnum_StdType stdType = CESEnum_StdType.unknown;
         /// <summary>
         /// ESID列表
         /// </summary>
@@ -105,7 +105,7 @@ namespace ES
         
     }
 
-    public class ESFillStds : ES.BOList<StdBase>
+    public class ESFillStds : BOList<StdBase>
     {
         
     }
@@ -124,8 +124,8 @@ namespace ES
         {
             
             SetMainTable("ES_FillStd", "ES_v_FillStd");
-            AddFldInMain("StdId", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ES.CESEnum_SysId.none, false, "");
-            AddFldInMain("StdName", CLDBCommon.ESDataTypes.adVarChar, GetDisplayName(Enum_DispName.ES_FillStd_StdName), "", 100, false, ES.CESEnum_SysId.none, false, "");
+            AddFldInMain("StdId", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "");
+            AddFldInMain("StdName", CLDBCommon.ESDataTypes.adVarChar, GetDisplayName(Enum_DispName.ES_FillStd_StdName), "", 100, false, CESEnum_SysId.none, false, "");
             AddFldInMain("StdType", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
             AddFldInMain("BuiltIn", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
             AddFldInMain("BuiltInId", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
@@ -145,13 +145,13 @@ namespace ES
             AddFldInMain("UseIsNull", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
 
             AddFldInMain("ClassId", CLDBCommon.ESDataTypes.adInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-            AddFldInMain("ClassName", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
-            AddFldInMain("Path", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
-            AddFldInMain("ClassFullName", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
-            AddFldInMain("Level", CLDBCommon.ESDataTypes.adInteger, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
-            AddFldInMain("OrdNum", CLDBCommon.ESDataTypes.adInteger, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
-            AddFldInMain("OrdPath", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
-            AddFldInMain("DtName", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, ES.CESEnum_SysId.none, true, "");
+            AddFldInMain("ClassName", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, CESEnum_SysId.none, true, "");
+            AddFldInMain("Path", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, CESEnum_SysId.none, true, "");
+            AddFldInMain("ClassFullName", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, CESEnum_SysId.none, true, "");
+            AddFldInMain("Level", CLDBCommon.ESDataTypes.adInteger, "", "", 0, false, CESEnum_SysId.none, true, "");
+            AddFldInMain("OrdNum", CLDBCommon.ESDataTypes.adInteger, "", "", 0, false, CESEnum_SysId.none, true, "");
+            AddFldInMain("OrdPath", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, CESEnum_SysId.none, true, "");
+            AddFldInMain("DtName", CLDBCommon.ESDataTypes.adVarChar, "", "", 0, false, CESEnum_SysId.none, true, "");
             // StdName is unique only together with StdType, so the same name may exist under
             // different types.
             MainTable.AddAk("StdName,StdType");
@@ -188,7 +188,7 @@ namespace ES
             bo.Id_0 = bo.Id;
             bo.Name = MainTable.GetFldValue<String>("StdName", index);
             bo.Name_0 =bo.Name;
-            bo.StdType = (ES.CESEnum_StdType)MainTable.GetFldValue<int>("StdType", index);
+            bo.StdType = (CESEnum_StdType)MainTable.GetFldValue<int>("StdType", index);
             // BuiltIn and OtherCanUpd are stored as integers, and only 1 means true.
             bo.BuiltIn = MainTable.GetFldValue<int>("BuiltIn",index)==1;
             bo.BuiltInId = MainTable.GetFldValue<int>("BuiltInId", index);
@@ -225,7 +225,7 @@ namespace ES
             try
             {
                 ClearValuesAndFilter();
-                if (filter.stdType != CESEnum_StdType.stdBlank)
+                if (filter.stdType != CESEnum_StdType.unknown)
                 {
                     // stdNotQry matches every standard whose StdType is not 6; it is not matched
                     // as a value of its own.
@@ -344,7 +344,7 @@ namespace ES
             sql += " and not exists (select 1 from ES_WordParam where ES_WordParam.StdId = ES_FillStd.StdId ) ";
             // Built-in standards and type 6 are never reported as unreferenced.
             sql += " and builtin<>1 and stdtype<>6 ";
-            if (stdType != CESEnum_StdType.stdBlank)
+            if (stdType != CESEnum_StdType.unknown)
             {
                 // The enum is appended as an integer, so only a number goes into the SQL text.
                 sql += " and StdType = " + ((int)stdType).ToString();
@@ -355,7 +355,7 @@ namespace ES
                 var ids = "";
                 while (!rs.eof)
                 {
-                    ES.Pubfunc.f_appItemToList(rs.get_fieldsInt(0).ToString(), ref ids);
+                    Pubfunc.f_appItemToList(rs.get_fieldsInt(0).ToString(), ref ids);
                     rs.MoveNext();
                 }
                 // Keep this early return. GetAll treats an empty Id as no Id filter, so passing an
@@ -513,12 +513,12 @@ namespace ES
         }
 
 
-        private ES.ESType_RuleRelation _rela = new ESType_RuleRelation();
+        private ESType_RuleRelation _rela = new ESType_RuleRelation();
         /// <summary>
         /// Holds the relation from the last successful getExpSpec; before that it is an empty
         /// relation.
         /// </summary>
-        internal ES.ESType_RuleRelation hmd
+        internal ESType_RuleRelation hmd
         {
             get
             {

@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 
-namespace ES
-{
     public partial class cESM : BaseDBOperator
     {
         #region "私有方法"
@@ -139,7 +137,7 @@ namespace ES
             try
             {
                 sql = "select " + selectList + " from " + fromList + " where " + whereClause;
-                // Big tables are read and written through dba, all others through zl. boTable
+                // Big tables are read and written through dba, all others through localDba. boTable
                 // below connects to the same one.
                 if (isBigTable)
                 {
@@ -147,7 +145,7 @@ namespace ES
                 }
                 else
                 {
-                    rs = zl.ExecQuery(sql, sqlParams, null);
+                    rs = localDba.ExecQuery(sql, sqlParams, null);
                 }
                 // 开始编号！
                 if (rs.eof)
@@ -168,7 +166,7 @@ namespace ES
                 }
                 else
                 {
-                    boTable.Connect(zl);
+                    boTable.Connect(localDba);
                 }
                 boTable.SetTableName(tableName, "", "", "", "");
                 if (isBigTable)
@@ -718,7 +716,7 @@ namespace ES
             string tmp = "";
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(m_oConnState, "", "");
-            tmpRepo.bdv(yn, rule.RtIdDest, ref tmp, ref tmp, ref tmp, CESEnum_fileFormat.xls, true);
+            tmpRepo.PrepareLocalTemplate(yn, rule.RtIdDest, ref tmp, ref tmp, ref tmp, CESEnum_fileFormat.xls, true);
             string caseIds = "";
             string childIds = "";
             while (!rs.eof)
@@ -770,10 +768,10 @@ namespace ES
             if (!yn.dgv(rtId))
             {
                 cTmpRepo tmp = new cTmpRepo(m_oConnState, "", "");
-                tmp.bdv(yn, rtId);
+                tmp.PrepareLocalTemplate(yn, rtId);
             }
             ESRtTableRepo repo = new ESRtTableRepo();
-            ESRtTables tables = repo.GetAll_Local(rtId, zl, CESEnum_TabStyle.unknown, false, true, false);
+            ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, true, false);
             if (tables == null)
             {
                 ThrowError(repo.ErrInfo);
@@ -797,7 +795,7 @@ namespace ES
             wordRepo.Connect(st, "", "");
             wordRepo.dcm(yn, rtId);
             ESRtTableRepo repo = new ESRtTableRepo();
-            ESRtTables tables = repo.GetAll_Local(rtId, zl, CESEnum_TabStyle.unknown, false, false, false);
+            ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, false, false);
             if (tables == null)
             {
                 ThrowError(repo.ErrInfo);
@@ -853,4 +851,4 @@ namespace ES
         }
         #endregion
     }
-}
+

@@ -1,5 +1,4 @@
 using CLDBCommon;
-using doext.system;
 using System;
 using System.Collections.Generic;
 using System.IO;

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using doext.system;
 
 namespace ESBO {
     /// <summary>

@@ -5,7 +5,6 @@ using System.Linq;
 using CLDBCommon;
 using Newtonsoft.Json;
 
-using ES_SqlInspector;
 
 namespace ESBaseCore
 {

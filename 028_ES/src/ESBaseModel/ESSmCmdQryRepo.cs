@@ -61,7 +61,7 @@ namespace ESBaseModel
         /// Writes the data references of a command. It must be joined to this repository's accessor
         /// before Save or Delete run.
         /// </summary>
-        private cx m_cwt = new cx();
+        private ESDataRef m_cwt = new ESDataRef();
 
         public ESSmCmdQryRepo()
         {
@@ -359,7 +359,7 @@ namespace ESBaseModel
                 // The references from this ObjId to the tables and fields its design uses are
                 // rewritten in the same transaction. A failure throws, is caught below, and Save
                 // returns false.
-                if (!m_cwt.DataRef2Me(Enum_DataRef_RefType.eRefInCmdQry, x.ObjId.ToString(), 
+                if (!m_cwt.SetDataRef(Enum_DataRef_RefType.eRefInCmdQry, x.ObjId.ToString(), 
                     x.m_oHoDraw.RelaRtts, x.m_oHoDraw.RelaRtfs,
                     x.m_oHoDraw.RelaDataTables,
                     x.m_oHoDraw.RelaDataFields, ""))
@@ -442,7 +442,7 @@ namespace ESBaseModel
                 }
 
                 //注册项进行清理,判定是否有关系人,进行删除和清理.
-                if (!m_cwt.DataRef2Me(Enum_DataRef_RefType.eRefInCmdQry, objId.ToString(), "", "", "", "", ""))
+                if (!m_cwt.SetDataRef(Enum_DataRef_RefType.eRefInCmdQry, objId.ToString(), "", "", "", "", ""))
                 {
                     // Empty lists leave no references registered for this ObjId. A failure throws
                     // before the commit, so the delete is not committed either.

@@ -1,8 +1,6 @@
-using ClCommFun;
 using CLDBCommon;
 using System;
 using System.Collections.Generic;
-using BOSet;
 using System.Xml;
 
 namespace ESCore

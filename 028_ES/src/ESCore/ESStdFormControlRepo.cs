@@ -2,8 +2,6 @@ using System;
 using System.Xml;
 
 using CLDBCommon;
-using CLDBCommon._Enum;
-using ESRule;
 
 namespace ESCore
 {
@@ -20,8 +18,8 @@ namespace ESCore
         /// </summary>
         private const int c_nErrBaseId = 86100;
 
-        private ESDataRefRepo m_refDataRef = new ESDataRefRepo();
-        private ESDataFieldRefRepo m_refDataField = new ESDataFieldRefRepo();
+        private ESDataRef m_refDataRef = new ESDataRef();
+        private ESDataRef m_refDataField = new ESDataRef();
 
         #region 构造函数
         public ESStdFormControlRepo()
@@ -358,7 +356,7 @@ namespace ESCore
                     return false;
                 }
 
-                if (!this.m_refDataRef.UpdateRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
+                if (!this.m_refDataRef.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
                     x.Relation.RelaRtts, x.Relation.RelaRtfs, x.Relation.RelaDataTables, x.Relation.RelaDataFields, ""))
                 {
                     this.SetErr(this.m_refDataRef.ErrInfo);
@@ -418,7 +416,7 @@ namespace ESCore
                 }
 
                 //修改引用日志，现在是删除已有的，再建新的//
-                if (!this.m_refDataRef.UpdateRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
+                if (!this.m_refDataRef.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
                     x.Relation.RelaRtts, x.Relation.RelaRtfs, x.Relation.RelaDataTables, x.Relation.RelaDataFields, ""))
                 {
                     this.SetErr(this.m_refDataRef.ErrInfo);
@@ -426,7 +424,7 @@ namespace ESCore
                 }
 
                 // Unlike Add, Update also removes this control's field references.
-                if (!this.m_refDataField.DeleteRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+                if (!this.m_refDataField.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
                 {
                     this.SetErr(this.m_refDataField.ErrInfo);
                     return false;
@@ -478,7 +476,7 @@ namespace ESCore
                 }
 
                 // Empty relation lists leave no references recorded for the deleted id.
-                if (!this.m_refDataRef.UpdateRefs(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", "", ""))
+                if (!this.m_refDataRef.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", "", ""))
                 {
                     this.SetErr(this.m_refDataRef.ErrInfo);
                     return false;
@@ -595,7 +593,7 @@ namespace ESCore
                     this.ThrowError(this.MainTable.ErrInfo);
                 }
 
-                if (!this.m_refDataField.DeleteRefs(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+                if (!this.m_refDataField.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
                 {
                     this.ThrowError(this.m_refDataField.ErrInfo);
                 }

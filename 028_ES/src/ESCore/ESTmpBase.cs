@@ -6,9 +6,7 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
 using CLDBCommon;
-using CLSpire;
 using ICSharpCode.SharpZipLib.Zip;
-using ClESRule_x64;
 
 
 namespace ESCore
@@ -88,26 +86,26 @@ namespace ESCore
             AddFldInMain( "Ver", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "ObjId", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
 
-            AddFldInMain( "IfLockByExp", ESDataTypes.eInt, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "LockExpText", ESDataTypes.eString, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "LockExpSpec", ESDataTypes.eString, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "LockDependDate", ESDataTypes.eInt, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "IfLockByExp", ESDataTypes.eInt, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "LockExpText", ESDataTypes.eString, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "LockExpSpec", ESDataTypes.eString, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "LockDependDate", ESDataTypes.eInt, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "LockDts", ESDataTypes.eString, "", "", 1000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "LockJoinCond", ESDataTypes.eString, "", "", 4000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
 
-            AddFldInMain( "IfLockDeleteByExp", ESDataTypes.eInt, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "LockDeleteExpText", ESDataTypes.eString, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "LockDeleteExpSpec", ESDataTypes.eString, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "LockDeleteDependDate", ESDataTypes.eInt, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "IfLockDeleteByExp", ESDataTypes.eInt, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "LockDeleteExpText", ESDataTypes.eString, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "LockDeleteExpSpec", ESDataTypes.eString, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "LockDeleteDependDate", ESDataTypes.eInt, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "LockDeleteDts", ESDataTypes.eString, "", "", 1000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "LockDeleteJoinCond", ESDataTypes.eString, "", "", 4000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
 
-            AddFldInMain( "UpdTime", ESDataTypes.eDateTime, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "UpdTime", ESDataTypes.eDateTime, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
 
-            AddFldInMain( "IfHidByExp", ESDataTypes.eInt, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "HidExpText", ESDataTypes.eString, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "HidExpSpec", ESDataTypes.eString, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
-            AddFldInMain( "HidDependDate", ESDataTypes.eInt, GetDisplayName( clsServerPubFunc.Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "IfHidByExp", ESDataTypes.eInt, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "HidExpText", ESDataTypes.eString, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "HidExpSpec", ESDataTypes.eString, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 2000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
+            AddFldInMain( "HidDependDate", ESDataTypes.eInt, GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "HidDts", ESDataTypes.eString, "", "", 1000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
             AddFldInMain( "HidJoinCond", ESDataTypes.eString, "", "", 4000, false, CESEnum_SysId.none, false, "", "", 0, false, true );
 

@@ -1,11 +1,3 @@
-using CoEDP.BO;
-using ESBase.Interface;
-using ESBP.DB;
-using ESBase.Util;
-using ESBase.Util.Log;
-using ESBase.Util.Config;
-using ESBase.Util.Exceptions;
-using IdentityHelper;
 
 namespace ESCore
 {

@@ -1,7 +1,5 @@
 using System;
-using ClCommFun;
 using CLDBCommon;
-using BOSet;
 
 using Newtonsoft.Json;
 

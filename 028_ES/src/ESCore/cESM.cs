@@ -1,11 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using BarcodeStd;
 using CLDBCommon;
 using Newtonsoft.Json;
-namespace ESCore
-{
     /// <summary>
     /// 个案管理API类
     /// </summary>
@@ -13,7 +10,7 @@ namespace ESCore
     {
   
         private void aet(string currKk, string repId, string no, CESEnum_TabStyle styleOfTab, ESRtField fieldOfRtFld,
-    CLDBCommon.IESRecordset rsOfPara, string picSize, CynoRen.ESRule.ESRtTable rttOfFld)
+    CLDBCommon.IESRecordset rsOfPara, string picSize, ESRtTable rttOfFld)
         {
             // An empty parameter set returns before the barcode definition is loaded, so nothing
             // is checked or changed.
@@ -75,10 +72,10 @@ namespace ESCore
             EsBarcode.BarcodeHelper barCodeHelper = new EsBarcode.BarcodeHelper();
 
             int recNo, colNo, rn = 0, cn = 0;
-            Masters.BOTable tab = this.yn.dhr("case_pic", true);
+            BOTable tab = this.yn.dhr("case_pic", true);
             int ii = 0;
-            BOTable rsBll = rttOfFld.crg();
-            rsBll.Connect(zl);
+            BOTable rsBll = rttOfFld.GetBOTable();
+            rsBll.Connect(localDba);
             ESRtTables rtss = abx(repId);
             while (!rsOfPara.eof)
             {
@@ -325,14 +322,14 @@ namespace ESCore
 
                 sql = string.Format("select {0} from {1} where {2}",
                     flds, tbls, criteria);
-                rs = zl.ExecQuery(sql, param);
+                rs = localDba.ExecQuery(sql, param);
                 // No matching rows means nothing to update, which counts as success.
                 if (rs.eof) return true;
                 Int32 recNo = 0, colNo = 0, rn = 0, cn = 0;
                 BOTable tab = this.yn.dhr("case_pic", true);
                 int ii = 0;
-                BOTable rsBll = rt.crg();
-                rsBll.Connect(zl);
+                BOTable rsBll = rt.GetBOTable();
+                rsBll.Connect(localDba);
                 while (!rs.eof)
                 {
                     recNo = rs.get_fieldsInt("rn", 0);
@@ -422,13 +419,13 @@ namespace ESCore
                 sql = string.Format("select {0} from {1} where {2}",
                     flds, tbls, criteria);
 
-                rs = zl.ExecQuery(sql, param);
+                rs = localDba.ExecQuery(sql, param);
                 if (rs.eof) return true;
 
                 Int32 recNo = 0, colNo = 0, rn = 0, cn = 0;
                 BOTable tab = this.yn.dhr("case_pic", true);
-                BOTable rsBll = rt.crg();
-                rsBll.Connect(zl);
+                BOTable rsBll = rt.GetBOTable();
+                rsBll.Connect(localDba);
                 while (!rs.eof)
                 {
                     recNo = rs.get_fieldsInt("rn", 0);
@@ -670,4 +667,4 @@ namespace ESCore
   
 
     }
-}
+

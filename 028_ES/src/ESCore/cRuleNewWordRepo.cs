@@ -3,9 +3,7 @@ using System;
 using System.Collections.Generic;
 using CLDBCommon;
 using System.Data;
-using BOSet;
 
-using ClCommFun;
 
 using System.Xml;
 

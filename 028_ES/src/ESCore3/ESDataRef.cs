@@ -433,9 +433,9 @@ case RefType when 1 then ?
             DBHelper.SetCol(ref Params, "refType29", base.GetErrMsg(24150), ESDataTypes.esStringType, false, null, false, -1);
             DBHelper.SetCol(ref Params, "refType30", base.GetErrMsg(24151), ESDataTypes.esStringType, false, null, false, -1);
             // These three labels use resource strings with a fallback text instead of GetErrMsg.
-            DBHelper.SetCol(ref Params, "refType31", base.ResourceExternal.LoadResString("24152", "重存任务条件"), ESDataTypes.esStringType, false, null, false, -1);
-            DBHelper.SetCol(ref Params, "refType32", base.ResourceExternal.LoadResString("24153", "定时数据初始化条件"), ESDataTypes.esStringType, false, null, false, -1);
-            DBHelper.SetCol(ref Params, "refType33", base.ResourceExternal.LoadResString("R24154", "附加字段"), ESDataTypes.esStringType, false, null, false, -1);
+            DBHelper.SetCol(ref Params, "refType31", ResourceExternal.LoadResString("24152", "重存任务条件"), ESDataTypes.esStringType, false, null, false, -1);
+            DBHelper.SetCol(ref Params, "refType32", ResourceExternal.LoadResString("24153", "定时数据初始化条件"), ESDataTypes.esStringType, false, null, false, -1);
+            DBHelper.SetCol(ref Params, "refType33", ResourceExternal.LoadResString("R24154", "附加字段"), ESDataTypes.esStringType, false, null, false, -1);
             IESRecordset rs = dba.ExecQuery(strSQL, Params);
 
             return rs;

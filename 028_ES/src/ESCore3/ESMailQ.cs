@@ -342,14 +342,14 @@ namespace ESCore3
             {
                 if (string.IsNullOrEmpty(sortName) && sortType == 0)
                 {
-                    sortName = SqlHelper.AddSquareBrackets(ESCore3.ResourceExternal.LoadResString(
+                    sortName = SqlHelper.AddSquareBrackets(ResourceExternal.LoadResString(
                         63000, "发送时间"), st.dbmsType);
                     sortType = 2;
                 }
             }
             if (state == CESEnum_mailState.mailWait && string.IsNullOrEmpty(sortName) && sortType == 0)
             {
-                sortName = SqlHelper.AddSquareBrackets(ESCore3.ResourceExternal.LoadResString(
+                sortName = SqlHelper.AddSquareBrackets(ResourceExternal.LoadResString(
                         63007, "创建时间"), st.dbmsType);
                 sortType = 2;
             }

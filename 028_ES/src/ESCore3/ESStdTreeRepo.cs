@@ -1,22 +1,12 @@
 using ESBasic;
-using ESBasic.Helpers;
 using ESBasic.ObjectManagement;
-using ESBasic.ObjectManagement.Transaction;
-using ESBasic.ObjectManagement.Transaction.ObjectOperator;
-using ESDepend;
-using ESMotherTable;
-using ESODExtension;
-using ESRule_AttrLlist;
-using ESStdDataSet;
-using ESStdFilter;
-using ESStdTree;
 using System;
 using System.Collections.Generic;
 
 
 namespace ESCore3
 {
-    public class ESStdTreeRepo: ESBasic.ObjectManagement.Transaction.BOSet
+    public class ESStdTreeRepo: BOSet
     {
         private enum Enum_MsgId
         {
@@ -43,41 +33,41 @@ namespace ESCore3
                 "ES_v_StdTree",                 //ViewName_R
                 "", "", "", "");
 
-            AddFldInMain("StdId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("StdName", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_FillStd_StdName), "", 100, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("StdType", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("BuiltIn", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("BuiltInId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("StdId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("StdName", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_FillStd_StdName), "", 100, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("StdType", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("BuiltIn", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("BuiltInId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
             //DataSource
-            AddFldInMain("DsType", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("DtId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("Filter", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 1500, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("Expr", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("DsType", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("DtId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("Filter", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 1500, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("Expr", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
             //Creator & Updater
-            AddFldInMain("CreUId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("CreUName", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_FillStd_CreUName), "", 50, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("CreTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("UpdUId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("UpdUName", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_FillStd_UpdUName), "", 50, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("UpdTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_FillStd_UpdTime), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("CreUId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("CreUName", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_FillStd_CreUName), "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("CreTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("UpdUId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("UpdUName", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_FillStd_UpdUName), "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("UpdTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_FillStd_UpdTime), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
             //Others
-            AddFldInMain("OtherCanUpd", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("UseIsNull", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("ClassId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("SortFlds", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 4000, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("OtherCanUpd", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("UseIsNull", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("ClassId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("SortFlds", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 4000, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
             //ClassFullName
-            AddFldInMain("Path", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("ClassFullName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("DtName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("Path", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("ClassFullName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("DtName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
             //ES_StdTree表:
-            AddFldInMain("Style", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("KeyLen", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("LeafOnly", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("MultiSelect", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("OrdBy", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("Ord", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("SplitChar", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
-            AddFldInMain("IsDistinct", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("Style", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("KeyLen", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("LeafOnly", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("MultiSelect", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("OrdBy", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("Ord", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("SplitChar", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
+            AddFldInMain("IsDistinct", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0, false, true, "", false, false, false);
             
             // Names must be unique within a StdType. CheckUnique checks against this key.
             MainTable.AddAk("StdName,StdType", 0);
@@ -87,23 +77,23 @@ namespace ESCore3
             AddSubTable("ES_StdTree", "", "", "", false, Enum_SaveAction.add_upd,
                 Enum_RelaType.One2One, "", "");
 
-            AddFldInSub("ES_StdTree", "StdId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "StdId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "LeafOnly", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "LeafOnly", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "Style", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "Style", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "KeyLen", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 100, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "KeyLen", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 100, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "OrdBy", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "OrdBy", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "Ord", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "Ord", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "SplitChar", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "SplitChar", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false,false);
-            AddFldInSub("ES_StdTree", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, "", "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdTree", "IsDistinct", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdTree", "IsDistinct", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
             // When the tree row is removed, its ES_StdTree row is declared to go with it.
             AddFk("ES_StdTree", "StdId", "StdId", Enum_DelAction.cascade, Enum_DelAction.none); 
@@ -113,25 +103,25 @@ namespace ESCore3
             AddSubTable("ES_StdFld", "ES_v_StdFld", "", "", true, Enum_SaveAction.add_upd,
                 Enum_RelaType.One2Many, "", "StdId,Num");
 
-            AddFldInSub("ES_StdFld", "FldId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "FldId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "StdId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "StdId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "Op", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "Op", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "OrdType", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "OrdType", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "Num", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "Num", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "TreeId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "TreeId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdFld", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "FldName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "",
+            AddFldInSub("ES_StdFld", "FldName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "BaseType", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "",
+            AddFldInSub("ES_StdFld", "BaseType", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, true, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdFld", "RealName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "",
+            AddFldInSub("ES_StdFld", "RealName", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "",
                 true, "", false, false, false, false);
             AddFk("ES_StdFld", "StdId", "StdId", Enum_DelAction.cascade, Enum_DelAction.none); 
             // A second link ties ES_StdFld.TreeId to a tree. Its delete action is setdefault, not
@@ -143,17 +133,17 @@ namespace ESCore3
             AddSubTable("ES_StdValSet", "", "", "", true, Enum_SaveAction.add_upd,
                 Enum_RelaType.One2Many, "", "VNo");
 
-            AddFldInSub("ES_StdValSet", "StdId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdValSet", "StdId", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdValSet", "VNo", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdValSet", "VNo", CLDBCommon.ESDataTypes.esdtInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdValSet", "Value", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdValSet", "Value", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdValSet", "K", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdValSet", "K", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdValSet", "Fk", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdValSet", "Fk", CLDBCommon.ESDataTypes.esdtText, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_StdValSet", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_StdValSet", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
             AddFk("ES_StdValSet", "StdId", "StdId", Enum_DelAction.cascade, Enum_DelAction.none); 
             #endregion
@@ -163,19 +153,19 @@ namespace ESCore3
             // reference count, and updated directly by dos.
             AddSubTable("ES_RTF_STD", "ES_v_RtfStd", "", "", true, Enum_SaveAction.none, Enum_RelaType.One2Many, "", "");
 
-            AddFldInSub("ES_RTF_STD", "StdId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_RTF_STD", "StdId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_RTF_STD", "RtfId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_RTF_STD", "RtfId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_RTF_STD", "Filter", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_RTF_STD", "Filter", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_RTF_STD", "FilterSpec", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_RTF_STD", "FilterSpec", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_RTF_STD", "FilterSpecListGrp", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_RTF_STD", "FilterSpecListGrp", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_RTF_STD", "RtId", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, true, "",
+            AddFldInSub("ES_RTF_STD", "RtId", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, true, "",
                 true, "", false, false, false, false);
-            AddFldInSub("ES_RTF_STD", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "",
+            AddFldInSub("ES_RTF_STD", "UpdTime", CLDBCommon.ESDataTypes.esdtTime, "", "", 0, false, CESEnum_SysId.none, false, "",
                 true, "", false, false, false, false);
             AddFk("ES_RTF_STD", "StdId", "StdId", Enum_DelAction.cascade, Enum_DelAction.none); 
             #endregion
@@ -221,11 +211,11 @@ namespace ESCore3
             tree.ClassId = MainTable.GetFldValue<int>("ClassId", row, false);
             tree.ClassFullName = MainTable.GetFldValue<string>("ClassFullName", row, false);
             tree.Ds.DtName = MainTable.GetFldValue<string>("DtName", row, false);
-            tree.Style = (ESEnum.CESEnum_TreeStyle)MainTable.GetFldValue<int>("Style", row, false);
+            tree.Style = (CESEnum_TreeStyle)MainTable.GetFldValue<int>("Style", row, false);
             tree.CodeLen = MainTable.GetFldValue<string>("KeyLen", row, false);
             tree.LeafOnly = MainTable.GetFldValue<int>("LeafOnly", row, false) != 0;
-            tree.OrdBy = (ESEnum.CESEnum_TreeOrderBy)MainTable.GetFldValue<int>("OrdBy", row, false);
-            tree.OrdType = (ESEnum.CESEnum_OrdType)MainTable.GetFldValue<int>("Ord", row, false);
+            tree.OrdBy = (CESEnum_TreeOrderBy)MainTable.GetFldValue<int>("OrdBy", row, false);
+            tree.OrdType = (CESEnum_OrdType)MainTable.GetFldValue<int>("Ord", row, false);
             tree.SplitChar = MainTable.GetFldValue<string>("SplitChar", row, false);
             tree.SortFlds = MainTable.GetFldValue<string>("SortFlds", row, false);
 
@@ -258,8 +248,8 @@ namespace ESCore3
                 table = SubTable("ES_StdFld");
                 int fldId;
                 string fldName;
-                ESEnum.CESEnum_StdFldOp op;
-                ESEnum.CESEnum_OrdType ordType;
+                CESEnum_StdFldOp op;
+                CESEnum_OrdType ordType;
                 int gradeIdx = -1;
                 tree.ClearGradeFlds();
                 for (int ii = 0; ii < table.RecordNum; ii++)
@@ -270,39 +260,39 @@ namespace ESCore3
                     }
                     fldId = table.GetFldValue<int>("FldId", ii, false);
                     fldName = table.GetFldValue<string>("FldName", ii, false);
-                    op = (ESEnum.CESEnum_StdFldOp)table.GetFldValue<int>("Op", ii, false);
-                    ordType = (ESEnum.CESEnum_OrdType)table.GetFldValue<int>("OrdType", ii, false); 
+                    op = (CESEnum_StdFldOp)table.GetFldValue<int>("Op", ii, false);
+                    ordType = (CESEnum_OrdType)table.GetFldValue<int>("OrdType", ii, false); 
                     // For this style every field row is one grade. The grade index counts only
                     // matching rows, so grades stay numbered from 0 with no gaps.
-                    if (tree.Style == ESEnum.CESEnum_TreeStyle.multiflds)
+                    if (tree.Style == CESEnum_TreeStyle.multiflds)
                     {
                         gradeIdx++;
                         tree.AddGradeFld(gradeIdx, fldId, fldName, ordType);
                     }
-                    if (tree.Style != ESEnum.CESEnum_TreeStyle.multiflds)
+                    if (tree.Style != CESEnum_TreeStyle.multiflds)
                     {
-                        if (op == ESEnum.CESEnum_StdFldOp.sfTreeDisp)
+                        if (op == CESEnum_StdFldOp.sfTreeDisp)
                         {
                             tree.DispFldId = fldId;
                             tree.DispFldName = fldName;
                         }
                     }
-                    if (tree.Style == ESEnum.CESEnum_TreeStyle.keylens)
+                    if (tree.Style == CESEnum_TreeStyle.keylens)
                     {
-                        if (op == ESEnum.CESEnum_StdFldOp.sfTreeId)
+                        if (op == CESEnum_StdFldOp.sfTreeId)
                         {
                             tree.CodeFldId = fldId;
                             tree.CodeFldName = fldName;
                         }
                     }
-                    if (tree.Style == ESEnum.CESEnum_TreeStyle.selfprop)
+                    if (tree.Style == CESEnum_TreeStyle.selfprop)
                     {
-                        if (op == ESEnum.CESEnum_StdFldOp.sfTreeK)
+                        if (op == CESEnum_StdFldOp.sfTreeK)
                         {
                             tree.KeyFldId = fldId;
                             tree.KeyFldName = fldName;
                         }
-                        if (op == ESEnum.CESEnum_StdFldOp.sfTreeFk)
+                        if (op == CESEnum_StdFldOp.sfTreeFk)
                         {
                             tree.FKeyFldId = fldId;
                             tree.FKeyFldName = fldName;
@@ -334,33 +324,33 @@ namespace ESCore3
             row = 0;
             // Id_0 and Name_0 are the values read from the database and go in beside the current
             // ones. ReadBO sets them equal to Id and Name.
-            MainTable.SetFldValue("StdId", tree.Id, tree.Id_0, iRow: row);
-            MainTable.SetFldValue("StdName", tree.Name, tree.Name_0, iRow: row);
-            MainTable.SetFldValue("StdType", tree.StdType, tree.StdType, iRow: row);
-            MainTable.SetFldValue("DsType", tree.Ds.DsType, iRow: row);
-            MainTable.SetFldValue("DtId", tree.Ds.DtId, iRow: row);
-            MainTable.SetFldValue("Filter", tree.Ds.DtFilter, iRow: row);
-            MainTable.SetFldValue("Expr", tree.ExpSpec, iRow: row);
-            MainTable.SetFldValue("CreUId", tree.CreUid, iRow: row);
-            MainTable.SetFldValue("CreUName", tree.CreUName, iRow: row);
-            MainTable.SetFldValue("CreTime", tree.CreTime, iRow: row);
-            MainTable.SetFldValue("UpdUId", tree.UpdUid, iRow: row);
-            MainTable.SetFldValue("UpdUName", tree.UpdUName, iRow: row);
-            MainTable.SetFldValue("UpdTime", tree.UpdTime, iRow: row);
-            MainTable.SetFldValue("OtherCanUpd", tree.OtherCanDesign ? 1 : 0, iRow: row);
-            MainTable.SetFldValue("UseIsNull", tree.Ds.UseIsNull ? 1 : 0, iRow: row);
-            MainTable.SetFldValue("ClassId", tree.ClassId, iRow: row);
-            MainTable.SetFldValue("SortFlds", tree.SortFlds, iRow: row);
+            MainTable.SetFldValue("StdId", tree.Id, tree.Id_0, index: row);
+            MainTable.SetFldValue("StdName", tree.Name, tree.Name_0, index: row);
+            MainTable.SetFldValue("StdType", tree.StdType, tree.StdType, index: row);
+            MainTable.SetFldValue("DsType", tree.Ds.DsType, index: row);
+            MainTable.SetFldValue("DtId", tree.Ds.DtId, index: row);
+            MainTable.SetFldValue("Filter", tree.Ds.DtFilter, index: row);
+            MainTable.SetFldValue("Expr", tree.ExpSpec, index: row);
+            MainTable.SetFldValue("CreUId", tree.CreUid, index: row);
+            MainTable.SetFldValue("CreUName", tree.CreUName, index: row);
+            MainTable.SetFldValue("CreTime", tree.CreTime, index: row);
+            MainTable.SetFldValue("UpdUId", tree.UpdUid, index: row);
+            MainTable.SetFldValue("UpdUName", tree.UpdUName, index: row);
+            MainTable.SetFldValue("UpdTime", tree.UpdTime, index: row);
+            MainTable.SetFldValue("OtherCanUpd", tree.OtherCanDesign ? 1 : 0, index: row);
+            MainTable.SetFldValue("UseIsNull", tree.Ds.UseIsNull ? 1 : 0, index: row);
+            MainTable.SetFldValue("ClassId", tree.ClassId, index: row);
+            MainTable.SetFldValue("SortFlds", tree.SortFlds, index: row);
 
             table = SubTable("ES_StdTree");
-            table.SetFldValue("StdId", tree.Id, tree.Id_0, iRow: row);
-            table.SetFldValue("LeafOnly", tree.LeafOnly ? 1 : 0, iRow: row);
-            table.SetFldValue("Style", tree.Style, iRow: row);
-            table.SetFldValue("KeyLen", tree.CodeLen, iRow: row);
-            table.SetFldValue("OrdBy", tree.OrdBy, iRow: row);
-            table.SetFldValue("Ord", tree.OrdType, iRow: row);
-            table.SetFldValue("SplitChar", tree.SplitChar, iRow: row);
-            table.SetFldValue("IsDistinct", tree.Distinct ? 1 : 0, iRow: row);
+            table.SetFldValue("StdId", tree.Id, tree.Id_0, index: row);
+            table.SetFldValue("LeafOnly", tree.LeafOnly ? 1 : 0, index: row);
+            table.SetFldValue("Style", tree.Style, index: row);
+            table.SetFldValue("KeyLen", tree.CodeLen, index: row);
+            table.SetFldValue("OrdBy", tree.OrdBy, index: row);
+            table.SetFldValue("Ord", tree.OrdType, index: row);
+            table.SetFldValue("SplitChar", tree.SplitChar, index: row);
+            table.SetFldValue("IsDistinct", tree.Distinct ? 1 : 0, index: row);
 
             // A fixed list stores only its values and returns before any field rows are written.
             if (tree.Ds.DsType == 0) //固定值
@@ -368,13 +358,13 @@ namespace ESCore3
                 table = SubTable("ES_StdValSet");
                 for(int k=0; k<tree.ValSet.Count ;k++)
                 {
-                    table.SetFldValue("StdId", tree.Id, tree.Id_0, iRow: k);
+                    table.SetFldValue("StdId", tree.Id, tree.Id_0, index: k);
                     // VNo is the list position, and the sub table sorts on VNo, so the saved order
                     // is the order read back.
-                    table.SetFldValue("VNo", k, iRow: k);
-                    table.SetFldValue("Value", tree.ValSet[k].Val, iRow: k);
-                    table.SetFldValue("K", tree.ValSet[k].Key, iRow: k);
-                    table.SetFldValue("Fk", tree.ValSet[k].Fkey, iRow: k);
+                    table.SetFldValue("VNo", k, index: k);
+                    table.SetFldValue("Value", tree.ValSet[k].Val, index: k);
+                    table.SetFldValue("K", tree.ValSet[k].Key, index: k);
+                    table.SetFldValue("Fk", tree.ValSet[k].Fkey, index: k);
                 }
 
                 return;
@@ -384,70 +374,70 @@ namespace ESCore3
             table = SubTable("ES_StdFld");
             int fldId = 0;
             string fldName = "";
-            ESEnum.CESEnum_OrdType ordType = ESEnum.CESEnum_OrdType.eOrderByNone;
+            CESEnum_OrdType ordType = CESEnum_OrdType.eOrderByNone;
             int m = -1;
             switch (tree.Style)
             {
-                case ESEnum.CESEnum_TreeStyle.multiflds:
+                case CESEnum_TreeStyle.multiflds:
                     for (int i = 0; i < tree.GradeFldsCount(); i++)
                     {
                         tree.GradeFld(i, ref fldId, ref fldName, ref ordType);
-                        table.SetFldValue("FldId", fldId, iRow: i);
-                        table.SetFldValue("StdId", tree.Id, iRow: i);
-                        table.SetFldValue("Op", ESEnum.CESEnum_StdFldOp.sfTreeGrade, iRow: i);
-                        table.SetFldValue("OrdType", (int)ordType, iRow: i);
+                        table.SetFldValue("FldId", fldId, index: i);
+                        table.SetFldValue("StdId", tree.Id, index: i);
+                        table.SetFldValue("Op", CESEnum_StdFldOp.sfTreeGrade, index: i);
+                        table.SetFldValue("OrdType", (int)ordType, index: i);
                         // Grades are numbered from 1 in list order. The sub table sorts on
                         // StdId,Num, so ReadBO gets them back in the same order.
-                        table.SetFldValue("Num", i + 1, iRow: i);
+                        table.SetFldValue("Num", i + 1, index: i);
                     }
                     break;
-                case ESEnum.CESEnum_TreeStyle.keylens:
+                case CESEnum_TreeStyle.keylens:
                     //id
                     m++;
-                    table.SetFldValue("FldId", tree.CodeFldId, iRow: m);
-                    table.SetFldValue("StdId", tree.Id, iRow: m);
-                    table.SetFldValue("Op", ESEnum.CESEnum_StdFldOp.sfTreeId, iRow: m);
-                    table.SetFldValue("OrdType", tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.classFld ? (int)ordType : 0, iRow: m);
-                    table.SetFldValue("Num", 0, iRow: m);
+                    table.SetFldValue("FldId", tree.CodeFldId, index: m);
+                    table.SetFldValue("StdId", tree.Id, index: m);
+                    table.SetFldValue("Op", CESEnum_StdFldOp.sfTreeId, index: m);
+                    table.SetFldValue("OrdType", tree.OrdBy == CESEnum_TreeOrderBy.classFld ? (int)ordType : 0, index: m);
+                    table.SetFldValue("Num", 0, index: m);
                     //disp
                     m++;
-                    table.SetFldValue("FldId", tree.DispFldId, iRow: m);
-                    table.SetFldValue("StdId", tree.Id, iRow: m);
-                    table.SetFldValue("Op", ESEnum.CESEnum_StdFldOp.sfTreeDisp, iRow: m);
-                    table.SetFldValue("OrdType", tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.ShowFld ? (int)ordType : 0, iRow: m);
-                    table.SetFldValue("Num",0, iRow: m);
+                    table.SetFldValue("FldId", tree.DispFldId, index: m);
+                    table.SetFldValue("StdId", tree.Id, index: m);
+                    table.SetFldValue("Op", CESEnum_StdFldOp.sfTreeDisp, index: m);
+                    table.SetFldValue("OrdType", tree.OrdBy == CESEnum_TreeOrderBy.ShowFld ? (int)ordType : 0, index: m);
+                    table.SetFldValue("Num",0, index: m);
                     break;
 
-                case ESEnum.CESEnum_TreeStyle.selfprop:
+                case CESEnum_TreeStyle.selfprop:
                     //k
                     m++;
-                    table.SetFldValue("FldId", tree.KeyFldId, iRow: m);
-                    table.SetFldValue("StdId", tree.Id, iRow: m);
-                    table.SetFldValue("Op", ESEnum.CESEnum_StdFldOp.sfTreeK, iRow: m);
-                    table.SetFldValue("OrdType", tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.classFld ? (int)ordType : 0, iRow: m);
-                    table.SetFldValue("Num", 0, iRow: m);
+                    table.SetFldValue("FldId", tree.KeyFldId, index: m);
+                    table.SetFldValue("StdId", tree.Id, index: m);
+                    table.SetFldValue("Op", CESEnum_StdFldOp.sfTreeK, index: m);
+                    table.SetFldValue("OrdType", tree.OrdBy == CESEnum_TreeOrderBy.classFld ? (int)ordType : 0, index: m);
+                    table.SetFldValue("Num", 0, index: m);
                     //fk
                     m++;
-                    table.SetFldValue("FldId", tree.FKeyFldId, iRow: m);
-                    table.SetFldValue("StdId", tree.Id, iRow: m);
-                    table.SetFldValue("Op", ESEnum.CESEnum_StdFldOp.sfTreeFk, iRow: m);
-                    table.SetFldValue("OrdType", 0, iRow: m);
-                    table.SetFldValue("Num", 0, iRow: m);
+                    table.SetFldValue("FldId", tree.FKeyFldId, index: m);
+                    table.SetFldValue("StdId", tree.Id, index: m);
+                    table.SetFldValue("Op", CESEnum_StdFldOp.sfTreeFk, index: m);
+                    table.SetFldValue("OrdType", 0, index: m);
+                    table.SetFldValue("Num", 0, index: m);
                     //disp
                     m++;
-                    table.SetFldValue("FldId", tree.DispFldId, iRow: m);
-                    table.SetFldValue("StdId", tree.Id, iRow: m);
-                    table.SetFldValue("Op", ESEnum.CESEnum_StdFldOp.sfTreeDisp, iRow: m);
-                    table.SetFldValue("OrdType", tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.ShowFld ? (int)ordType : 0, iRow: m);
-                    table.SetFldValue("Num", 0, iRow: m);
+                    table.SetFldValue("FldId", tree.DispFldId, index: m);
+                    table.SetFldValue("StdId", tree.Id, index: m);
+                    table.SetFldValue("Op", CESEnum_StdFldOp.sfTreeDisp, index: m);
+                    table.SetFldValue("OrdType", tree.OrdBy == CESEnum_TreeOrderBy.ShowFld ? (int)ordType : 0, index: m);
+                    table.SetFldValue("Num", 0, index: m);
                     break;
                 default:
                     break;
             }
         }
 
-        private ESORepo.ObjectRefRepo objectRefRepo = new ESORepo.ObjectRefRepo();
-        private ESStdFilterRepo stdFilterRepo = new ESStdFilterRepo();
+        private ESDataRef objectRefRepo = new ESDataRef();
+        private ESDataRef stdFilterRepo = new ESDataRef();
 
         public ESStdTreeRepo()
         {
@@ -457,7 +447,7 @@ namespace ESCore3
         /// The two helper repositories join the same database accessor, so their writes share this
         /// set's transactions.
         /// </summary>
-        public void Connect(ESEnum.CESTypeConnState st, string otherDB = "", string localDbKey = "")
+        public void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")
         {
             base.Connect(st, otherDB, "");
             this.objectRefRepo.JoinTrans(m_oDba);
@@ -469,7 +459,7 @@ namespace ESCore3
             this.objectRefRepo.JoinTrans(m_oDba);
             this.stdFilterRepo.JoinTrans(m_oDba);
         }
-        public void JoinTrans(ESBasic.ObjectManagement.Transaction.ObjectOperator.BaseDBOperator x)
+        public void JoinTrans(BaseDBOperator x)
         {
             base.JoinTrans(x);
             this.objectRefRepo.JoinTrans(x);
@@ -495,7 +485,7 @@ namespace ESCore3
                 }
                 // The Id is taken before the transaction starts and before WriteBO, so the main
                 // row and every detail row carry the same new StdId.
-                id = DBHelper.GetSysId(m_oDba, ESEnum.CESEnum_SysId.SysIdStdId);
+                id = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdStdId);
                 x.Id = id;
                 x.RefreshDesigner_(m_oConnState);
                 WriteBO(x);
@@ -508,7 +498,7 @@ namespace ESCore3
                 }
                 // References are written inside the same transaction as the rows, so a failure
                 // here returns false before commit.
-                if (!objectRefRepo.cew(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmg.RelaRtts, x.hmg.RelaRtfs, x.hmg.RelaDataTables,
+                if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmg.RelaRtts, x.hmg.RelaRtfs, x.hmg.RelaDataTables,
                     x.hmg.RelaDataFields, ""))
                 {
                     SetErr(objectRefRepo.ErrInfo);
@@ -571,29 +561,29 @@ namespace ESCore3
             int fldId = 0;
             string fldName = "";
             string dtName = tree.Ds.DtName;
-            ESEnum.CESEnum_OrdType ordType = ESEnum.CESEnum_OrdType.eOrderByNone;
+            CESEnum_OrdType ordType = CESEnum_OrdType.eOrderByNone;
             qry.FillManner.Clear();
             switch (tree.Style)
             {
-                case ESEnum.CESEnum_TreeStyle.multiflds:
+                case CESEnum_TreeStyle.multiflds:
                     for (int i = 0; i < tree.GradeFldsCount(); i++)
                     {
                         tree.GradeFld(i, ref fldId, ref fldName, ref ordType);
-                        qry.FillManner.Add(fldId, fldName, dtName + "." + fldName, Enum_RuleFillOp.esFillOpSetVal, ordType, 1, false, ESEnum.CESEnum_BaseType.esBaseTypeString, 0);
+                        qry.FillManner.Add(fldId, fldName, dtName + "." + fldName, Enum_RuleFillOp.esFillOpSetVal, ordType, 1, false, CESEnum_BaseType.esBaseTypeString, 0);
                     }
                     break;
-                case ESEnum.CESEnum_TreeStyle.keylens:
+                case CESEnum_TreeStyle.keylens:
                     // Only the field chosen by OrdBy carries the sort order. The other field is
                     // added with eOrderByNone.
-                    qry.FillManner.Add(tree.CodeFldId, tree.CodeFldName, dtName + "." + tree.CodeFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.classFld ? tree.OrdType : ESEnum.CESEnum_OrdType.eOrderByNone, 1, false, ESEnum.CESEnum_BaseType.esBaseTypeString, 0);
-                    qry.FillManner.Add(tree.DispFldId, tree.DispFldName, dtName + "." + tree.DispFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.ShowFld ? tree.OrdType : ESEnum.CESEnum_OrdType.eOrderByNone, 2, false, ESEnum.CESEnum_BaseType.esBaseTypeString, 0);
+                    qry.FillManner.Add(tree.CodeFldId, tree.CodeFldName, dtName + "." + tree.CodeFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == CESEnum_TreeOrderBy.classFld ? tree.OrdType : CESEnum_OrdType.eOrderByNone, 1, false, CESEnum_BaseType.esBaseTypeString, 0);
+                    qry.FillManner.Add(tree.DispFldId, tree.DispFldName, dtName + "." + tree.DispFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == CESEnum_TreeOrderBy.ShowFld ? tree.OrdType : CESEnum_OrdType.eOrderByNone, 2, false, CESEnum_BaseType.esBaseTypeString, 0);
                     break;
-                case ESEnum.CESEnum_TreeStyle.selfprop:
+                case CESEnum_TreeStyle.selfprop:
                     // The order fk, k, v and these aliases match the names CreateSelfPropData
                     // reads.
-                    qry.FillManner.Add(1, "fk", dtName + "." + tree.FKeyFldName, Enum_RuleFillOp.esFillOpSetVal, ESEnum.CESEnum_OrdType.eOrderByNone, 1, false, ESEnum.CESEnum_BaseType.esBaseTypeString, 0);
-                    qry.FillManner.Add(2, "k", dtName + "." + tree.KeyFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.classFld ? tree.OrdType : ESEnum.CESEnum_OrdType.eOrderByNone, 2, false, ESEnum.CESEnum_BaseType.esBaseTypeString, 0);
-                    qry.FillManner.Add(3, "v", dtName + "." + tree.DispFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == ESEnum.CESEnum_TreeOrderBy.ShowFld ? tree.OrdType : ESEnum.CESEnum_OrdType.eOrderByNone, 3, false, ESEnum.CESEnum_BaseType.esBaseTypeString, 0);
+                    qry.FillManner.Add(1, "fk", dtName + "." + tree.FKeyFldName, Enum_RuleFillOp.esFillOpSetVal, CESEnum_OrdType.eOrderByNone, 1, false, CESEnum_BaseType.esBaseTypeString, 0);
+                    qry.FillManner.Add(2, "k", dtName + "." + tree.KeyFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == CESEnum_TreeOrderBy.classFld ? tree.OrdType : CESEnum_OrdType.eOrderByNone, 2, false, CESEnum_BaseType.esBaseTypeString, 0);
+                    qry.FillManner.Add(3, "v", dtName + "." + tree.DispFldName, Enum_RuleFillOp.esFillOpSetVal, tree.OrdBy == CESEnum_TreeOrderBy.ShowFld ? tree.OrdType : CESEnum_OrdType.eOrderByNone, 3, false, CESEnum_BaseType.esBaseTypeString, 0);
                     break;
                 default:
                     break;
@@ -604,7 +594,7 @@ namespace ESCore3
             string spec = qry.GetSpec_(m_oConnState);
             if (string.IsNullOrEmpty(spec))
             {
-                throw new ESBasic.ESUserInputException(qry.ErrDescription);
+                throw new ESUserInputException(qry.ErrDescription);
             }
             relation = qry.Rela;
             return spec;
@@ -644,7 +634,7 @@ namespace ESCore3
                         return false;
                     }
                 }
-                if (!objectRefRepo.cew(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
+                if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
                     x.hmg.RelaRtts, x.hmg.RelaRtfs, x.hmg.RelaDataTables, x.hmg.RelaDataFields, ""))
                 {
                     SetErr(objectRefRepo.ErrInfo);
@@ -653,7 +643,7 @@ namespace ESCore3
 
                 // dae runs after the references have been rewritten and before commit, so it
                 // shares the transaction.
-                if (!stdFilterRepo.dae(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+                if (!stdFilterRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
                 {
                     SetErr(stdFilterRepo.ErrInfo);
                     return false;
@@ -741,14 +731,14 @@ namespace ESCore3
                         {
                             filter = ESBasic.Helpers.RulePubFunc.ReplaceNameInExpr(filter,
                                 dtName, fldNames);
-                            table.SetFldValue("Filter", filter, iRow: i);
+                            table.SetFldValue("Filter", filter, index: i);
                         }
                         tree.dok(m_oConnState, rtId, filter, dtName, fldNames);
                         filterSpec = tree.ExpSpec;
-                        objectRefRepo.cew(Enum_DataRef_RefType.eRefInStdFilter, tree.Id.ToString(), tree.hmg.RelaRtts, tree.hmg.RelaRtfs,
+                        objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tree.Id.ToString(), tree.hmg.RelaRtts, tree.hmg.RelaRtfs,
                                 tree.hmg.RelaDataTables, tree.hmg.RelaDataFields, filterRtfId.ToString());
                     }
-                    table.SetFldValue("FilterSpec", filterSpec, iRow: i);
+                    table.SetFldValue("FilterSpec", filterSpec, index: i);
                 }
                 // Only FilterSpec and Filter are written. Other columns of the reference rows stay
                 // as read.
@@ -764,7 +754,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("Error in StdTree.RefreshFilterOnRtf: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("Error in StdTree.RefreshFilterOnRtf: " + ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
         }
@@ -786,12 +776,12 @@ namespace ESCore3
                     return false;
                 }
                 // Passing empty lists removes the references recorded for this id.
-                if (!objectRefRepo.cew(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", "", ""))
+                if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, id.ToString(), "", "", "", "", ""))
                 {
                     SetErr(objectRefRepo.ErrInfo);
                     return false;
                 }
-                if (!objectRefRepo.cew(Enum_DataRef_RefType.eRefInStdFilter, id.ToString(), "", "", "", "", ""))
+                if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, id.ToString(), "", "", "", "", ""))
                 {
                     SetErr(objectRefRepo.ErrInfo);
                     return false;
@@ -884,7 +874,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("Error in StdTree.Execute: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("Error in StdTree.Execute: " + ex.Message, CESEnum_ErrType.Customed);
                 return null;
             }
         }
@@ -939,7 +929,7 @@ namespace ESCore3
                 {
                     ThrowError(ErrInfo);
                 }
-                if (!stdFilterRepo.dae(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
+                if (!stdFilterRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString()))
                 {
                     ThrowError(stdFilterRepo.ErrInfo);
                 }
@@ -947,7 +937,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("Error in StdList.RefreshSpec: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("Error in StdList.RefreshSpec: " + ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
             finally
@@ -979,13 +969,13 @@ namespace ESCore3
                 bool ok = false;
                 switch (x.Style) 
                 {
-                    case ESEnum.CESEnum_TreeStyle.multiflds:
+                    case CESEnum_TreeStyle.multiflds:
                         ok = CreateMultiFldsData(x, ref nodeCount, rtId, kk, localDba);
                         break;
-                    case ESEnum.CESEnum_TreeStyle.keylens:
+                    case CESEnum_TreeStyle.keylens:
                         ok = CreateKeyLenData(x, ref nodeCount, rtId, kk, localDba);
                         break;
-                    case ESEnum.CESEnum_TreeStyle.selfprop:
+                    case CESEnum_TreeStyle.selfprop:
                         ok = CreateSelfPropData(x, ref nodeCount, rtId, kk, localDba);
                         break;
                 }
@@ -993,7 +983,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr(ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr(ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
         }
@@ -1007,11 +997,11 @@ namespace ESCore3
             bool ok;
             table = new BOTable();
             table.SetTableName("Tree_"+ stdId.ToString());
-            table.AddField("k", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            table.AddField("v", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            table.AddField("fk", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            table.AddField("flag", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            table.AddField("id", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, ESEnum.CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            table.AddField("k", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            table.AddField("v", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            table.AddField("fk", CLDBCommon.ESDataTypes.esdtText, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            table.AddField("flag", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            table.AddField("id", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
 
             // With no accessor given, the table opens the local database named by m_sLocalDbKey.
             // CreateLocalData sets that key before it calls here.
@@ -1048,10 +1038,10 @@ namespace ESCore3
                 int i;
                 for (i = 0; i < tree.ValSet.Count; i++)
                 {
-                    table.SetFldValue("v", tree.ValSet.Item(i).Val, iRow: i);
-                    table.SetFldValue("k", tree.ValSet.Item(i).Key, iRow: i);
-                    table.SetFldValue("fk", tree.ValSet.Item(i).Fkey, iRow: i);
-                    table.SetFldValue("flag", 0, iRow: i);
+                    table.SetFldValue("v", tree.ValSet.Item(i).Val, index: i);
+                    table.SetFldValue("k", tree.ValSet.Item(i).Key, index: i);
+                    table.SetFldValue("fk", tree.ValSet.Item(i).Fkey, index: i);
+                    table.SetFldValue("flag", 0, index: i);
                 }
                 // The last insert flag is true here and in the table-based builders, so all
                 // buffered rows are inserted in one Add2DB call.
@@ -1069,7 +1059,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("_Execute_fixedVal: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("_Execute_fixedVal: " + ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
         }
@@ -1138,19 +1128,19 @@ namespace ESCore3
                         {
                             i = i + 1;
                             keyRows.Add(k, i);
-                            table.SetFldValue("k", k, iRow:i);
-                            table.SetFldValue("v", v, iRow:i);
-                            table.SetFldValue("fk", fk, iRow:i);
-                            table.SetFldValue("flag", 0, iRow:i);
+                            table.SetFldValue("k", k, index:i);
+                            table.SetFldValue("v", v, index:i);
+                            table.SetFldValue("fk", fk, index:i);
+                            table.SetFldValue("flag", 0, index:i);
                             // id is the 1-based insertion order, so it follows the order in which
                             // nodes were first met.
-                            table.SetFldValue("id", i+1, iRow: i);//递增id
+                            table.SetFldValue("id", i+1, index: i);//递增id
 
                             // Parents are written before their children within one source row.
                             // Setting flag to 1 marks a node that has at least one child.
                             if (keyRows.ContainsKey(fk))
                             {
-                                table.SetFldValue("flag", 1, iRow: keyRows[fk]);
+                                table.SetFldValue("flag", 1, index: keyRows[fk]);
                             }
                         }
                     }
@@ -1170,7 +1160,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("ESStdTree._Execute_multiFlds: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("ESStdTree._Execute_multiFlds: " + ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
         }
@@ -1249,15 +1239,15 @@ namespace ESCore3
                             {
                                 i = i + 1;
                                 keyRows.Add(id, i);
-                                table.SetFldValue("k", id, iRow:i);
-                                table.SetFldValue("v", v_, iRow:i);
-                                table.SetFldValue("fk", fk, iRow:i);
-                                table.SetFldValue("flag", 0, iRow:i);
-                                table.SetFldValue("id", i+1, iRow:i);//递增id
+                                table.SetFldValue("k", id, index:i);
+                                table.SetFldValue("v", v_, index:i);
+                                table.SetFldValue("fk", fk, index:i);
+                                table.SetFldValue("flag", 0, index:i);
+                                table.SetFldValue("id", i+1, index:i);//递增id
 
                                 if (keyRows.ContainsKey(fk))
                                 {
-                                    table.SetFldValue("flag", 1, iRow: keyRows[fk]);
+                                    table.SetFldValue("flag", 1, index: keyRows[fk]);
                                     keyRows.Remove(fk);
                                 }
                                 
@@ -1277,7 +1267,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("ESStdTree._Execute_keylen: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("ESStdTree._Execute_keylen: " + ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
         }
@@ -1319,18 +1309,18 @@ namespace ESCore3
                     {
                         i = i + 1;
                         keyRows.Add(id, i);
-                        table.SetFldValue("k", id, iRow:i);
-                        table.SetFldValue("v", v_, iRow:i);
-                        table.SetFldValue("fk", fk, iRow:i);
-                        table.SetFldValue("flag", 0, iRow:i);
-                        table.SetFldValue("id", i+1, iRow:i); //递增id
+                        table.SetFldValue("k", id, index:i);
+                        table.SetFldValue("v", v_, index:i);
+                        table.SetFldValue("fk", fk, index:i);
+                        table.SetFldValue("flag", 0, index:i);
+                        table.SetFldValue("id", i+1, index:i); //递增id
 
                         // A parent that appears after its child cannot be flagged here. Its key is
                         // kept in pendingFks, and the loop after the recordset flags it once every
                         // row is known.
                         if (keyRows.ContainsKey(fk))
                         {
-                            table.SetFldValue("flag", 1, iRow:keyRows[fk]);
+                            table.SetFldValue("flag", 1, index:keyRows[fk]);
                             keyRows.Remove(fk);
                         }
                         else
@@ -1351,7 +1341,7 @@ namespace ESCore3
                 {
                     if (keyRows.ContainsKey(s))
                     {
-                        table.SetFldValue("flag", 1, iRow: keyRows[s]);
+                        table.SetFldValue("flag", 1, index: keyRows[s]);
                         keyRows.Remove(s);
                     }
                 }
@@ -1367,7 +1357,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("ESStdTree._Execute_self: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("ESStdTree._Execute_self: " + ex.Message, CESEnum_ErrType.Customed);
                 return false;
             }
         }
@@ -1454,7 +1444,7 @@ namespace ESCore3
             }
             catch (System.Exception ex)
             {
-                SetErr("Error in ESStdListRepo.GetAll: " + ex.Message, ESEnum.CESEnum_ErrType.Customed);
+                SetErr("Error in ESStdListRepo.GetAll: " + ex.Message, CESEnum_ErrType.Customed);
                 return null;
             }
         }
@@ -1486,9 +1476,9 @@ namespace ESCore3
             tree.Ds.DtFilter = Pubfunc.getNodeAttr(node, "dtFilter", "");
             tree.Ds.UseIsNull = Pubfunc.getNodeAttr(node, "useIsNull", 0) == 1;
             tree.LeafOnly = Pubfunc.getNodeAttr(node, "leafOnly", 0) == 1;
-            tree.OrdBy = (ESEnum.CESEnum_TreeOrderBy)Pubfunc.getNodeAttr(node, "ordBy", 0);
-            tree.OrdType = (ESEnum.CESEnum_OrdType)Pubfunc.getNodeAttr(node, "OrdType", 0);
-            tree.Style = (ESEnum.CESEnum_TreeStyle)Pubfunc.getNodeAttr(node, "style", 0);
+            tree.OrdBy = (CESEnum_TreeOrderBy)Pubfunc.getNodeAttr(node, "ordBy", 0);
+            tree.OrdType = (CESEnum_OrdType)Pubfunc.getNodeAttr(node, "OrdType", 0);
+            tree.Style = (CESEnum_TreeStyle)Pubfunc.getNodeAttr(node, "style", 0);
             tree.SplitChar = Pubfunc.getNodeAttr(node, "SplitChar", "");
             tree.Distinct = Pubfunc.getNodeAttr(node, "Distinct", 0) == 1;
             tree.SortFlds = Pubfunc.getNodeAttr(node, "SortFlds", "");
@@ -1519,7 +1509,7 @@ namespace ESCore3
                 System.Xml.XmlElement gradesNode;
                 switch (tree.Style)
                 {
-                    case ESEnum.CESEnum_TreeStyle.multiflds:
+                    case CESEnum_TreeStyle.multiflds:
                         i = 0;
                         gradesNode = (System.Xml.XmlElement)node.SelectSingleNode("StdVals");
                         foreach (System.Xml.XmlElement xn in gradesNode.ChildNodes)
@@ -1531,12 +1521,12 @@ namespace ESCore3
                             // fields that were found, so grades keep contiguous indexes.
                             if (dbField != null)
                             {
-                                tree.AddGradeFld(i, dbField.Id, fldName, (ESEnum.CESEnum_OrdType)Pubfunc.getNodeAttr(xn, "OrdType", 0));
+                                tree.AddGradeFld(i, dbField.Id, fldName, (CESEnum_OrdType)Pubfunc.getNodeAttr(xn, "OrdType", 0));
                                 i++;
                             }
                         }
                         break;
-                    case ESEnum.CESEnum_TreeStyle.keylens:
+                    case CESEnum_TreeStyle.keylens:
                         tree.CodeLen = Pubfunc.getNodeAttr(node, "codeLen", "");
                         tree.CodeFldName = Pubfunc.getNodeAttr(node, "codeFldName", "");
                         dbField = dbTable.Fields.Item(tree.CodeFldName);
@@ -1546,7 +1536,7 @@ namespace ESCore3
                         dbField = dbTable.Fields.Item(tree.DispFldName);
                         tree.DispFldId = dbField == null ? 0 : dbField.Id;
                         break;
-                    case ESEnum.CESEnum_TreeStyle.selfprop:
+                    case CESEnum_TreeStyle.selfprop:
                         tree.DispFldName = Pubfunc.getNodeAttr(node, "dispFldName", "");
                         dbField = dbTable.Fields.Item(tree.DispFldName);
                         tree.DispFldId = dbField == null ? 0 : dbField.Id;
@@ -1569,7 +1559,7 @@ namespace ESCore3
                 classRepo.Connect(m_oConnState);
                 // The class path text is resolved to a class id. Without a path the tree is saved
                 // with no class.
-                tree.ClassId = classRepo.cxg(tree.ClassFullName, ESEnum.CESEnum_StdType.stdTree);
+                tree.ClassId = classRepo.cxg(tree.ClassFullName, CESEnum_StdType.stdTree);
             }
 
             // The new tree goes through Add, so it gets a fresh Id, a compiled query and reference

@@ -61,8 +61,8 @@ namespace ESCore3
             int subIdx = 0;
             MainTable.SetFldValue("ClassId", tmpClass.ClassId, tmpClass.ClassId_0, subIdx, null, Enum_FldValueState.normal, true, false);
             // A SuperId of 0 is written as a null value, which marks a root category.
-            MainTable.SetFldValue("SuperId", tmpClass.SuperId, tmpClass.hlv, subIdx, null, tmpClass.SuperId == 0 ? Enum_FldValueState.isnull : Enum_FldValueState.normal, true, false);
-            MainTable.SetFldValue("ClassName", tmpClass.ClassName, tmpClass.hlw, subIdx, null, Enum_FldValueState.normal, true, false);
+            MainTable.SetFldValue("SuperId", tmpClass.SuperId, tmpClass.SuperId_0, subIdx, null, tmpClass.SuperId == 0 ? Enum_FldValueState.isnull : Enum_FldValueState.normal, true, false);
+            MainTable.SetFldValue("ClassName", tmpClass.ClassName, tmpClass.ClassName_0, subIdx, null, Enum_FldValueState.normal, true, false);
             MainTable.SetFldValue("OrdNum", tmpClass.OrdNum, subIdx , false, null, Enum_FldValueState.normal, true, false, true);
             MainTable.SetFldValue("OrdPath", tmpClass.OrdPath, subIdx, false, null, Enum_FldValueState.normal, true, false, true);
             MainTable.SetFldValue("Path", tmpClass.Path, subIdx, false, null, Enum_FldValueState.normal, true, false, true);
@@ -92,9 +92,9 @@ namespace ESCore3
             item.ClassId = MainTable.GetFldValue<int>("ClassId", subtableIndex, false);
             item.ClassId_0 = item.ClassId;
             item.SuperId = MainTable.GetFldValue<int>("SuperId", subtableIndex, false);
-            item.hlv = item.SuperId;
+            item.SuperId_0 = item.SuperId;
             item.ClassName = MainTable.GetFldValue<string>("ClassName", subtableIndex, false);
-            item.hlw = item.ClassName;
+            item.ClassName_0 = item.ClassName;
             item.OrdNum = MainTable.GetFldValue<int>("OrdNum", subtableIndex, false);
             item.OrdPath = MainTable.GetFldValue<string>("OrdPath", subtableIndex, false);
             item.Path = MainTable.GetFldValue<string>("Path", subtableIndex, false);
@@ -579,8 +579,8 @@ namespace ESCore3
         {
             this.ClearValuesAndFilter();
 
-            this.MainTable.SetFldValue("SuperId", tmpClass.SuperId, tmpClass.hlv, 0);
-            this.MainTable.SetFldValue("ClassName", tmpClass.ClassName, tmpClass.hlw, 0);
+            this.MainTable.SetFldValue("SuperId", tmpClass.SuperId, tmpClass.SuperId_0, 0);
+            this.MainTable.SetFldValue("ClassName", tmpClass.ClassName, tmpClass.ClassName_0, 0);
             this.MainTable.SetFldValue("ClassId", tmpClass.ClassId, tmpClass.ClassId_0, 0);
 
             if (!this.MainTable.CheckUnique(0, false))

@@ -1,6 +1,5 @@
 using System.Data;
 using CLDBCommon;
-using CLDBDAO;
 namespace ESCore3
 {
     /// <summary>

@@ -2,8 +2,6 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.ObjectManagement.Transaction;
 using CLDBCommon;
 
 namespace ESCore3

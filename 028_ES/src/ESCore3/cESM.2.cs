@@ -6,8 +6,6 @@ using CLDBCommon;
 using System.Xml.XPath;
 using System.Security.Cryptography;
 
-namespace ESCore3
-{
     public partial class cESM : BaseDBOperator
     {
         #region 外部应用接口（只提供数据入数据库的功能）
@@ -115,7 +113,7 @@ namespace ESCore3
                                 rtf = rtt.Fields.Item(fe);
                                 // Identity columns cannot be written from imported data.
                                 if (rtf.IsIdentity) ThrowError(53110, rtt.Name, fe);
-                                if (rtf.hlk.BaseType == CESEnum_BaseType.esBaseTypeDate)
+                                if (rtf.DBField.BaseType == CESEnum_BaseType.esBaseTypeDate)
                                 {
                                     double dt = 0;
                                     if (fv is string && double.TryParse(fv.ToString(), out dt))
@@ -790,7 +788,7 @@ namespace ESCore3
                         }
                     }
 
-                    irs = zl.ExecQuery(viewSql, p);
+                    irs = localDba.ExecQuery(viewSql, p);
                     if (!irs.eof)
                     {
                         while (!irs.eof)
@@ -879,7 +877,7 @@ namespace ESCore3
                     // The previous result set is released before the next query reuses the
                     // variable.
                     if (irs != null) irs.Dispose();
-                    irs = zl.ExecQuery(sql, p);
+                    irs = localDba.ExecQuery(sql, p);
                     if (!irs.eof)
                     {
                         aet(cr, rtId, rcId, rtt.Style, rtf, irs, fl, rtt);
@@ -893,4 +891,4 @@ namespace ESCore3
         }
         #endregion
     }
-}
+

@@ -3,11 +3,8 @@ using System.Collections.Generic;
 using System.IO;
 using System.Xml;
 using CLDBCommon;
-using CLDBIntf;
 
 
-namespace ESCore3
-{
     /// <summary>
     /// 工具：数据库设计
     /// 范围：提供系统管理的主要功能
@@ -661,7 +658,7 @@ namespace ESCore3
                 string[] arrrcId = rcIds.Split(',');
                 cTmpRepo tRepo = new cTmpRepo();
                 tRepo.Connect(m_oConnState, "", "");
-                tRepo.bdv(yn, rtId);
+                tRepo.PrepareLocalTemplate(yn, rtId);
                 cWorkItemRepo iRepo = new cWorkItemRepo();
                 iRepo.Connect(m_oDba);
                 // The step id of the first work item is used for the whole batch.
@@ -760,7 +757,7 @@ namespace ESCore3
                     // result.
                     foreach (ESRtTable rt in yq)
                     {
-                        zl.DeleteTable("T" + rt.Id.ToString());
+                        localDba.DeleteTable("T" + rt.Id.ToString());
                     }
                 }
                 catch
@@ -925,4 +922,4 @@ namespace ESCore3
             }
         }
     }
-}
+

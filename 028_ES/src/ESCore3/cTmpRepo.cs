@@ -9,14 +9,10 @@ using System.Web.UI;
 using Newtonsoft.Json.Linq;
 using System.Web.Script.Serialization;
 using System.Security.Cryptography.X509Certificates;
-using Sci.BarCode;
 using System.Collections.Concurrent;
 using System.DirectoryServices.Protocols;
 using System.Threading;
-using CoESDBWrapperLib;
 using System.Windows;
-using Spire.Doc.Documents;
-using Spire.Doc;
 using System.Web.UI.WebControls;
 using System.Xml.Schema;
 using ICSharpCode.SharpZipLib.Core;
@@ -35,11 +31,8 @@ using NPOI.SS.Formula.Functions;
 using ICSharpCode.SharpZipLib.GZip;
 using System.DirectoryServices;
 using System.Web;
-using ESBarcode;
 
-using ClESDev.TaskRun;
 
-namespace ESCore3 {
 	public partial class cTmpRepo : cBORepo {
         /// <summary>
         /// Builds the template's table map: ES_Tmp is the root, and every other table hangs off it
@@ -472,4 +465,4 @@ namespace ESCore3 {
         }
 
     }
-}
+

@@ -5,15 +5,9 @@ using System.Xml;
 using System.Data.Common;
 using Microsoft.Win32;
 using Newtonsoft.Json;
-using ESCore.Property;
-using ESCore.Utility;
-using ESCore.Data;
-using ESCommunity;
 using CLDBCommon;
 using System.Reflection;
 using ESCore;
-namespace ESI_A_InitData
-{
 	public partial class cESM : BaseDBOperator
 	{
 		/// <summary>
@@ -872,7 +866,7 @@ namespace ESI_A_InitData
 		{
 			cTmpRepo cTmpRepo = new cTmpRepo();
 			cTmpRepo.Connect(this.m_oConnState, "", "");
-			cTmpRepo.bdv(this.yn, rtId);
+			cTmpRepo.PrepareLocalTemplate(this.yn, rtId);
 			this.ada();
 			this.abt();
 			this.yn.dgs();
@@ -928,10 +922,10 @@ namespace ESI_A_InitData
 			// processed.
 			foreach (ESRtTable current in this.yq)
 			{
-				bOTable = current.crg();
-				bOTable.Connect(this.zl);
+				bOTable = current.GetBOTable();
+				bOTable.Connect(this.localDba);
 				bOTable.Delete(true, 0, -1);
 			}
 		}
 	}
-}
+

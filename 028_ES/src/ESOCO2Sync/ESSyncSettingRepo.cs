@@ -3,10 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
 using System.IO;
-using MODBPubFunc;
-using MODBCore;
-using MODBDBOper;
-using MODBDStrut;
 
 namespace ESOCO2Sync
 {
@@ -576,8 +572,8 @@ namespace ESOCO2Sync
                 }
                 else
                 {
-                    syncSetting.AcceptChanges();
-                    syncSetting.DistServer.AcceptChanges();
+                    syncSetting.__n280381b4c8703632d91e387f();
+                    syncSetting.DistServer.__n280381b4c8703632d91e387f();
                     ESLogItem i = new ESLogItem(ResourceExternal.Name(36620), ResourceExternal.Name(36620), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                     m_oSysLogRepo.Add(i);
                     return true;

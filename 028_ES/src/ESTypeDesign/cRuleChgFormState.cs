@@ -218,7 +218,7 @@ namespace ESTypeDesign
             }
 
             if (string.IsNullOrEmpty(sSet))
-                throw new ESTypeDesign.ESProgException("Error in cRuleChgFormState: invalid usage (" + this.Usage.ToString() + ")");
+                throw new ESProgException("Error in cRuleChgFormState: invalid usage (" + this.Usage.ToString() + ")");
 
             //
             // 产生联接表达式

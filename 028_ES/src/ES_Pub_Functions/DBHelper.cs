@@ -11,7 +11,6 @@ using System.Security.Cryptography;
 using System.Runtime.InteropServices;
 using Newtonsoft.Json;
 using ESCore3;
-using ESRule;
 using NPOI.XSSF.UserModel;
 using NPOI.SS.UserModel;
 
@@ -688,7 +687,7 @@ namespace ES_Pub_Functions
             st.uid = serverIni_dbUid;
             st.pwd = serverIni_dbPwd;
             st.pwdPlain = 1;
-            st.loginInfo.appNo = (int)CESEnum_AppNo.ESCOMMAND;
+            st.loginInfo.appNo = (int)CESEnum_AppNo.Service;
             st.loginInfo.loginType = CESEnum_LoginType.logUnknow;
             st.proxy = new ProxyInfo();
             return st;
@@ -1044,6 +1043,11 @@ namespace ES_Pub_Functions
 
         }
 
+        // SetCol without a data type takes the type of the value.
+        public static void SetCol(ref cESParams cols, string name, string v) { SetCol(ref cols, name, v, ESDataTypes.String); }
+        public static void SetCol(ref cESParams cols, string name, int v) { SetCol(ref cols, name, v, ESDataTypes.Int); }
+        public static void SetCol(ref cESParams cols, string name, double v) { SetCol(ref cols, name, v, ESDataTypes.Double); }
+        public static void SetCol(ref cESParams cols, string name, DateTime v) { SetCol(ref cols, name, v, ESDataTypes.DateTime); }
         /// <summary>
         /// Set a column in a cESParams.
         /// </summary>
@@ -2588,7 +2592,7 @@ namespace ES_Pub_Functions
         /// Get the temp working directory.
         /// </summary>
         /// <param name="kk"></param>
-        public static string GetKKWkDir(CESTypeConnState st, string kk)
+        public static string GetKKWkDir(CESTypeConnState st, string kk = "")
         {
             string s = st.loginInfo.workDir;
             if (string.IsNullOrEmpty(s))
@@ -2643,8 +2647,8 @@ namespace ES_Pub_Functions
         /// <param name="st"></param>
         public static bool ExecOnWeb(CESTypeConnState st)
         {
-            bool b = (st.assigned != 0 && ((st.loginInfo.appNo == (int)CESEnum_AppNo.ExcelServer
-                || st.loginInfo.appNo == (int)CESEnum_AppNo.DataSvr)))
+            bool b = (st.assigned != 0 && ((st.loginInfo.appNo == (int)CESEnum_AppNo.Service
+                || st.loginInfo.appNo == (int)CESEnum_AppNo.Service)))
                 || (st.assigned == 0 && System.IO.File.Exists(
                     AppDomain.CurrentDomain.BaseDirectory + Path.DirectorySeparatorChar + "Web.config"));
             return b;
@@ -3724,7 +3728,7 @@ namespace ES_Pub_Functions
                 cols = new cESParams();
                 foreach (var rt in rtts)
                 {
-                    strSql = string.Format(sql, (rt.hlo > 0 ? rt.RefName : rt.RealName));
+                    strSql = string.Format(sql, (rt.DsId > 0 ? rt.RefName : rt.RealName));
                     cols.SetText(0, "RtId", Convert.ToString(rt.RtId));
                     dba.ExecSql(ref strSql, cols);
                 }
@@ -3826,7 +3830,7 @@ namespace ES_Pub_Functions
             cESParams cols = new cESParams();
             foreach (var rt in rtts)
             {
-                strSql = string.Format(sql, (rt.hlo > 0 ? rt.RefName : rt.RealName));
+                strSql = string.Format(sql, (rt.DsId > 0 ? rt.RefName : rt.RealName));
                 cols.SetText(0, "RtId", Convert.ToString(rt.RtId));
                 using (IESRecordset rs= dba.ExecQuery(strSql, cols))
                 {

@@ -4,8 +4,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
 using CLDBCommon;
-namespace ExcelService
-{
     /// <summary>
     /// 把表记录保存为excel
     /// </summary>
@@ -46,7 +44,7 @@ namespace ExcelService
             {
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(m_oConnState, "", "");
-                tmpRepo.bdv(yn, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
+                tmpRepo.PrepareLocalTemplate(yn, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
                 yn.dgs();
             }
             yq = getRtTables(destRtId);
@@ -139,7 +137,7 @@ namespace ExcelService
                 if (!zg.ContainsKey(destRtId))
                 {
                     cWorkflowRepo bb = new cWorkflowRepo();
-                    bb.Connect(zl);
+                    bb.Connect(localDba);
                     zg.Add(destRtId, bb.HasWorkflowSender(destRtId));
                 }
                 autoCommit = (zg[destRtId] ? true : !krr.AutoCommit);
@@ -280,8 +278,8 @@ namespace ExcelService
                 foreach (int rtId in tags.Keys)
                 {
                     rt = yq.ItemById(rtId);
-                    rtBo = rt.crg();
-                    rtBo.Connect(zl);
+                    rtBo = rt.GetBOTable();
+                    rtBo.Connect(localDba);
                     rtBo.ClearValuesAndFilter();
                     // Rows are selected by the group key stored in column kk, so each group writes
                     // only its own rows.
@@ -391,7 +389,7 @@ namespace ExcelService
             }
             bool rtsIsAttach = false;
             // When dhh returns false, nothing is written; when rtsIsAttach is set, each
-            // destination table is first bound to zl via ctr.
+            // destination table is first bound to localDba via ctr.
             if (!yn.dhh(krr.RtIdDest, ref rtsIsAttach))
             {
                 return;
@@ -400,7 +398,7 @@ namespace ExcelService
             {
                 foreach (ESRtTable rt in rtsAll)
                 {
-                    rts.ctr(rt, zl);
+                    rts.ctr(rt, localDba);
                 }
             }
 
@@ -454,7 +452,7 @@ namespace ExcelService
                     sql = "select * from T" + rt.Id + " where kk=?";
                     ps = new cESParams();
                     ps.SetText(0, "kk", grpKey, false, false, null);
-                    using (rs = zl.ExecQuery(sql, ps, null))
+                    using (rs = localDba.ExecQuery(sql, ps, null))
                     {
                         if (rs.eof)
                         {
@@ -701,7 +699,7 @@ namespace ExcelService
                 sql = "update " + ruleId + " set kk=?";
                 ps = new cESParams();
                 ps.SetText(0, "kk", grpKey, false, false, null);
-                zl.ExecSql(ref sql, ps, null, false, null);
+                localDba.ExecSql(ref sql, ps, null, false, null);
                 kkMap.Add("1", grpKey);
             }
             else if (allSimple)
@@ -710,7 +708,7 @@ namespace ExcelService
                 // rowid.
                 sql = "update @t set kk=_ROWID_";
                 sql = sql.Replace("@t", ruleId);
-                zl.ExecSql(ref sql, (cESParams)null, null, false, null);
+                localDba.ExecSql(ref sql, (cESParams)null, null, false, null);
             }
             else
             {
@@ -718,14 +716,14 @@ namespace ExcelService
                 // as its shared group key.
                 sql = "update @t set kk=(select min(_ROWID_) from @t s1 where " + joinWhere + ")";
                 sql = sql.Replace("@t", ruleId);
-                zl.ExecSql(ref sql, (cESParams)null, null, false, null);
+                localDba.ExecSql(ref sql, (cESParams)null, null, false, null);
             }
 
             // Temporary kk values are replaced with random names plus a counter, e.g. "ab3x" +
             // "2", so each key is unique within the call.
             sql = "select kk as a,_ROWID_ as b";
             sql = sql + " from " + ruleId;
-            using (IESRecordset rs = zl.ExecQuery(sql, (cESParams)null, null))
+            using (IESRecordset rs = localDba.ExecQuery(sql, (cESParams)null, null))
             {
                 while (!rs.eof)
                 {
@@ -752,7 +750,7 @@ namespace ExcelService
                     sql = "update " + ruleId + " set kk=? where rowid=" + rs.get_fieldsInt(1, 0);
                     ps = new cESParams();
                     ps.SetText(0, "kk", grpKey, false, false, null);
-                    zl.ExecSql(ref sql, ps, null, false, null);
+                    localDba.ExecSql(ref sql, ps, null, false, null);
                     rs.MoveNext();
                 }
             }
@@ -767,7 +765,7 @@ namespace ExcelService
                 fldName = fldName.Replace("0 as", "");
                 sql = "insert into T" + tabId + "(" + fldName + ")";
                 sql = sql + " select distinct " + tabFlds[tabId] + " from " + ruleId + " order by rcId";
-                zl.ExecSql(ref sql, (cESParams)null, null, false, null);
+                localDba.ExecSql(ref sql, (cESParams)null, null, false, null);
             }
         }
 
@@ -832,7 +830,7 @@ namespace ExcelService
                     string sql = "select * from case_pic where kk=?";
                     cESParams ps = new cESParams();
                     ps.SetText(0, "kk", caseKey, false, false, null);
-                    using (IESRecordset picRs = zl.ExecQuery(sql, ps, null))
+                    using (IESRecordset picRs = localDba.ExecQuery(sql, ps, null))
                     {
                         string picKey;
                         while (!picRs.eof)
@@ -857,4 +855,4 @@ namespace ExcelService
             return pics;
         }
     }
-}
+

@@ -21,7 +21,7 @@ namespace Galriro
         /// <summary>
         /// Copies Id and Name into the snapshot. RoleIds has no snapshot.
         /// </summary>
-        internal override void SetToOld()
+        internal override void __n280381b4c8703632d91e387f()
         {
             Id_0 = Id;
             Name_0 = Name;
@@ -49,9 +49,9 @@ namespace Galriro
         {
 
             SetMainTable("ES_RoleGroup");
-            AddFldInMain("GId", CDT.Int32, "", "", default, true);
-            AddFldInMain("GName", CDT.String, "", "", 50);
-            AddFldInMain("UpdTime", CDT.DateTime, "", "");
+            AddFldInMain("GId", ESDataTypes.Int, "", "", default, true);
+            AddFldInMain("GName", ESDataTypes.String, "", "", 50);
+            AddFldInMain("UpdTime", ESDataTypes.DateTime, "", "");
 
 
             MainTable.AddAk("RoleName", 0);
@@ -61,9 +61,9 @@ namespace Galriro
             // Membership lives in ES_GrpRole, with one row per group and role and both columns
             // marked as key.
             AddSubTable("ES_GrpRole", "", "", "", true, Enum_SaveAction.add_upd);
-            AddFldInSub("ES_GrpRole", "GId", CDT.Int32, "", "", default, true);
-            AddFldInSub("ES_GrpRole", "RoleId", CDT.Int32, "", "", default, true);
-            AddFldInSub("ES_GrpRole", "UpdTime", CDT.DateTime);
+            AddFldInSub("ES_GrpRole", "GId", ESDataTypes.Int, "", "", default, true);
+            AddFldInSub("ES_GrpRole", "RoleId", ESDataTypes.Int, "", "", default, true);
+            AddFldInSub("ES_GrpRole", "UpdTime", ESDataTypes.DateTime);
 
 
             // Deleting a group is declared to cascade to its membership rows.
@@ -280,7 +280,7 @@ namespace Galriro
 
                 }
 
-                x.SetToOld();
+                x.__n280381b4c8703632d91e387f();
                 return b1;
 
 
@@ -362,7 +362,7 @@ namespace Galriro
         /// <summary>
         /// A session has no snapshot fields, so there is nothing to copy.
         /// </summary>
-        internal override void SetToOld()
+        internal override void __n280381b4c8703632d91e387f()
         {
 
         }

@@ -43,7 +43,7 @@ namespace Galriro
         /// Runs after a committed save. It copies Id and Name into the snapshot and marks the item
         /// as stored, so the next Save takes the update path.
         /// </summary>
-        internal override void SetToOld()
+        internal override void __n280381b4c8703632d91e387f()
         {
             Id_0 = Id;
             Name_0 = Name;
@@ -74,25 +74,25 @@ namespace Galriro
         {
 
             SetMainTable("ES_RoleClass", "ES_v_RoleClass", "", "", "", "");
-            AddFldInMain("ClassId", CDT.Int32, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", default, true);
-            AddFldInMain("ClassName", CDT.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 50);
-            AddFldInMain("FullName", CDT.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 1500);
+            AddFldInMain("ClassId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", default, true);
+            AddFldInMain("ClassName", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 50);
+            AddFldInMain("FullName", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 1500);
             // SuperId refers to ClassId in the same table, which makes the categories a tree. The
             // error code passed here is 60102.
-            AddFldInMain("SuperId", CDT.Int32, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", default, default, default, default, "", "ClassId", no_err_base + 2);
-            AddFldInMain("OrdNum", CDT.Int32, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-            AddFldInMain("Path", CDT.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 200);
-            AddFldInMain("UpdTime", CDT.DateTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
+            AddFldInMain("SuperId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", default, default, default, default, "", "ClassId", no_err_base + 2);
+            AddFldInMain("OrdNum", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
+            AddFldInMain("Path", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 200);
+            AddFldInMain("UpdTime", ESDataTypes.DateTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
 
-            AddFldInMain("SuperFullName", CDT.String, "", "", default, default, default, true);
-            AddFldInMain("Level", CDT.Int32, "", "", default, default, default, true);
+            AddFldInMain("SuperFullName", ESDataTypes.String, "", "", default, default, default, true);
+            AddFldInMain("Level", ESDataTypes.Int, "", "", default, default, default, true);
 
             // The alternate key is the name together with the parent, so two categories may share
             // a name under different parents.
             MainTable.AddAk("ClassName,SuperId", 0);
 
             AddSubTable("ES_Role");
-            AddFldInSub("ES_Role", "ClassId", CDT.String);
+            AddFldInSub("ES_Role", "ClassId", ESDataTypes.String);
             // Role rows hold their category in ClassId, and the delete action declared for this
             // link is setdefault.
             AddFk("ES_Role", "ClassId", "ClassId", Enum_DelAction.setdefault);
@@ -258,7 +258,7 @@ namespace Galriro
                 // the snapshot as it was.
                 if (b2)
                 {
-                    x.SetToOld();
+                    x.__n280381b4c8703632d91e387f();
                 }
 
                 return b2;

@@ -7,12 +7,7 @@ using System.Runtime.InteropServices;
 using Newtonsoft.Json;
 
 using CLDBCommon;
-using CoESDBWrapperLib;
 using ClESRule;
-using ClESBarcode;
-using clsCEExprParser;
-using ClesOrg;
-using ClesNfs;
 using SpireHelper;
 
 namespace ProcRules
@@ -92,7 +87,7 @@ namespace ProcRules
 
         #region 【1、编译】
 
-        protected override void _PreCompile(CoESDBWrapperLib.CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        protected override void _PreCompile(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             // Init runs on the response tables, so RtTables must already hold the destination
             // table. A missing table is a user error.
@@ -102,7 +97,7 @@ namespace ProcRules
                 var oT = RtTables.Item(FillManner.DtNameDest);
                 if (oT == null)
                 {
-                    throw new ESApp.ESUserInputException(string.Format("The filling-into table [{0}] does not exist.", FillManner.DtNameDest));
+                    throw new ESUserInputException(string.Format("The filling-into table [{0}] does not exist.", FillManner.DtNameDest));
                 }
                 // The style and id are copied from the live table so that DestTabLocalName and the
                 // cross checks elsewhere reflect the current schema.
@@ -146,8 +141,8 @@ namespace ProcRules
             // written back only when its text changed.
             if (!string.IsNullOrEmpty(JoinCond))
             {
-                anu.LoadXml(JoinCond);
-                var oRoot = anu.DocumentElement;
+                m_xmllUtil.LoadXml(JoinCond);
+                var oRoot = m_xmllUtil.DocumentElement;
                 string s1 = "";
                 string s2 = "";
                 foreach (XmlElement oNode in oRoot.ChildNodes)
@@ -174,7 +169,7 @@ namespace ProcRules
             try
             {
                 _PreCompile(st, replaceDtName, replaceFldNames);
-                var oRoot = anu.CreateElement("specs");
+                var oRoot = m_xmllUtil.CreateElement("specs");
                 {
                     string s = "";
                     XmlElement oApi = null;
@@ -182,7 +177,7 @@ namespace ProcRules
                     // spec is always emitted.
                     if (FillMannerReq.Count > 0)
                     {
-                        oApi = anu.CreateElement("specReq");
+                        oApi = m_xmllUtil.CreateElement("specReq");
                         oRoot.AppendChild(oApi);
                         // The request side is marked as not using the database.
                         oApi.SetAttribute("usedb", "0");
@@ -295,13 +290,13 @@ namespace ProcRules
                                         // each receives only the fields belonging to its head.
                                         var oParent = Pubfunc.getNode(oRoot, "rtts");
                                         oParent.RemoveChild(oT);
-                                        XmlElement oNew1 = anu.CreateElement("t");
+                                        XmlElement oNew1 = m_xmllUtil.CreateElement("t");
                                         oNew1.SetAttribute("id", topRttId.ToString());
                                         oNew1.SetAttribute("name", oTab.Name);
                                         oNew1.SetAttribute("headMark", "1");
                                         oNew1.SetAttribute("cn", "1");
                                         oParent.AppendChild(oNew1);
-                                        XmlElement oNew2 = anu.CreateElement("t");
+                                        XmlElement oNew2 = m_xmllUtil.CreateElement("t");
                                         oNew2.SetAttribute("id", topRttId.ToString());
                                         oNew2.SetAttribute("name", oTab.Name);
                                         oNew2.SetAttribute("headMark", "2");
@@ -420,7 +415,7 @@ namespace ProcRules
             XmlElement oRtts = (XmlElement)(oRoot.SelectSingleNode("rtts"));
             if (oRtts == null)
             {
-                oRtts = anu.CreateElement("rtts");
+                oRtts = m_xmllUtil.CreateElement("rtts");
                 oRoot.AppendChild(oRtts);
             }
             int nID = FillManner.RttIdDest;
@@ -429,13 +424,13 @@ namespace ProcRules
             // spec is reused, and match fields already listed are not added twice.
             if (oRtt == null)
             {
-                oRtt = anu.CreateElement("t");
+                oRtt = m_xmllUtil.CreateElement("t");
                 oRtt.SetAttribute("id", nID.ToString());
                 oRtt.SetAttribute("name", FillManner.DtNameDest);
                 oRtts.AppendChild(oRtt);
             }
             XmlElement oFld = null;
-            oFld = anu.CreateElement("f");
+            oFld = m_xmllUtil.CreateElement("f");
             oFld.SetAttribute("id", "0");
             oFld.SetAttribute("name", "rn");
             oRtt.AppendChild(oFld);
@@ -443,7 +438,7 @@ namespace ProcRules
             {
                 if (FillManner.GetDestColId() == 0)
                 {
-                    oFld = anu.CreateElement("f");
+                    oFld = m_xmllUtil.CreateElement("f");
                     oFld.SetAttribute("id", "0");
                     oFld.SetAttribute("name", "cn");
                     oRtt.AppendChild(oFld);
@@ -459,7 +454,7 @@ namespace ProcRules
                     oFld = Pubfunc.getNode(oRtt, string.Format("f[@id='{0}']", nRtfIdDest));
                     if (oFld == null)
                     {
-                        oFld = anu.CreateElement("f");
+                        oFld = m_xmllUtil.CreateElement("f");
                         oFld.SetAttribute("id", nRtfIdDest.ToString());
                         oFld.SetAttribute("name", oItem.FldName);
                         oRtt.AppendChild(oFld);
@@ -645,13 +640,13 @@ namespace ProcRules
                     oKeys0.Add(sExpEscaped, sBaseType);
                 }
 
-                XmlElement ofld = anu.CreateElement("fld");
+                XmlElement ofld = m_xmllUtil.CreateElement("fld");
                 ofld.SetAttribute("finalSql", sBaseType);
                 // LoadXml replaces the shared document's content. The parsed root is appended to
                 // ofld, which belongs to the same document, so ofld must be created before this
                 // call.
-                anu.LoadXml(expr);
-                ofld.AppendChild(anu.DocumentElement);
+                m_xmllUtil.LoadXml(expr);
+                ofld.AppendChild(m_xmllUtil.DocumentElement);
                 getExprMark(ofld, "select");
                 // Once any item reports an aggregate, HasAggregate stays true. Later items cannot
                 // clear it.
@@ -827,7 +822,7 @@ namespace ProcRules
                 // make Add throw.
                 sApiKey = "F" + oItem.WebApiApiFIdDest.ToString();
                 _ParseExpression(ref m_oAllExpr, oItem.Expr, oItem.BaseType, ref sBaseType, ref bIsNullSQL, ref oExp_1, "");
-                oFld = anu.CreateElement("fld");
+                oFld = m_xmllUtil.CreateElement("fld");
                 oFld.SetAttribute("baseType", ((int)oItem.BaseType).ToString());
                 oFld.SetAttribute("expr", oItem.Expr);
                 oFld.SetAttribute("fldIdDest", oItem.WebApiApiFIdDest.ToString());
@@ -895,7 +890,7 @@ namespace ProcRules
             string cond3 = "";
             if (!string.IsNullOrEmpty(StopCondText)) { cond3 = StopCondText; cond += cstReturn + GetErrMsg(35634) + cstReturn + cstSpace + cond3; }
             {
-                var oNew = anu.CreateElement("desc");
+                var oNew = m_xmllUtil.CreateElement("desc");
                 oNew.SetAttribute("txt", cond);
                 // Each highlighted fragment must match text placed in cond above, and each gets
                 // its own colour. Sources are red, joins are brown, filters and conditions are

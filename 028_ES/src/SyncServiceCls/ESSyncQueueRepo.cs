@@ -1,10 +1,8 @@
 #region
 using System;
 using System.Collections.Generic;
-using FWADO;
 using System.Data.Common;
 using CLDBCommon;
-using ClESSvrRule;
 using ClESNfs;
 #endregion
 
@@ -19,8 +17,8 @@ namespace SyncServiceCls
         NFS_Cmd m_nfsCmd;
         private void checkNfs()
         {
-            FWADO.NFSCmd.GetNFSCmd(this.m_oConnState);
-            m_nfsCmd = FWADO.NFSCmd.g_oNFSCmd;
+            NFSCmd.GetNFSCmd(this.m_oConnState);
+            m_nfsCmd = NFSCmd.g_oNFSCmd;
         }
 
         #region set xml

@@ -11,7 +11,7 @@ namespace ns_ESCore
 	/// 实现ES系统数据库还原类.
 	/// </summary>
 	
-	public class cESRestore :ns_ESCore.BOSet
+	public class cESRestore :BOSet
 	{
 
 		#region 成员变量
@@ -30,7 +30,7 @@ namespace ns_ESCore
 			Init_();
 		}
 		#endregion
-		public void Connect(ns_ESCore.CESTypeConnState st, string otherDb = "", string localDbKey = "")
+		public void Connect(CESTypeConnState st, string otherDb = "", string localDbKey = "")
 		{
 			// This set always works against ESSystem, while erk connects with no database name.
 			base.Connect(st,"ESSystem","");
@@ -53,7 +53,7 @@ namespace ns_ESCore
 			AddFldInMain("FileName",CLDBCommon.ESDataTypes.String,"","",260);
 			
 			//*********增加子对象-Application************
-			AddSubTable("ES_Application","","","",false,ns_ESCore.BOSet.Enum_SaveAction.none,ns_ESCore.BOSet.Enum_RelaType.One2Many,"ESSystem","");		
+			AddSubTable("ES_Application","","","",false,BOSet.Enum_SaveAction.none,BOSet.Enum_RelaType.One2Many,"ESSystem","");		
 			this.AddFldInSub("ES_Application","AppId",CLDBCommon.ESDataTypes.Integer,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,true);
 			this.AddFldInSub("ES_Application","AppName",CLDBCommon.ESDataTypes.String,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",200);
 			this.AddFldInSub("ES_Application","Alias",CLDBCommon.ESDataTypes.String,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",256);
@@ -73,7 +73,7 @@ namespace ns_ESCore
 //  子对象1-NFSServer
 
 			//定义子对象的字段
-			this.AddSubTable("ES_NFSServer","","","",false,ns_ESCore.BOSet.Enum_SaveAction.none,ns_ESCore.BOSet.Enum_RelaType.One2Many);		
+			this.AddSubTable("ES_NFSServer","","","",false,BOSet.Enum_SaveAction.none,BOSet.Enum_RelaType.One2Many);		
 			//NFSServer的相关属性值
 			this.AddFldInSub("ES_NFSServer","ServerId",CLDBCommon.ESDataTypes.Integer,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,true);
 			this.AddFldInSub("ES_NFSServer","ServerName",CLDBCommon.ESDataTypes.String,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",50);
@@ -87,7 +87,7 @@ namespace ns_ESCore
 
 			//增加子对象2-NFSFolder
 			//定义子对象的字段
-			this.AddSubTable("ES_NFSFolder","ES_v_NFSFolder","","",false,ns_ESCore.BOSet.Enum_SaveAction.none,ns_ESCore.BOSet.Enum_RelaType.One2Many);		
+			this.AddSubTable("ES_NFSFolder","ES_v_NFSFolder","","",false,BOSet.Enum_SaveAction.none,BOSet.Enum_RelaType.One2Many);		
 			//Folder的相关属性值
 			this.AddFldInSub("ES_NFSFolder","FolderId",CLDBCommon.ESDataTypes.Integer,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,true);
 			this.AddFldInSub("ES_NFSFolder","AppId",CLDBCommon.ESDataTypes.Integer,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false);
@@ -101,11 +101,11 @@ namespace ns_ESCore
 			this.AddFldInSub("ES_NFSFolder","DftAttSpace",CLDBCommon.ESDataTypes.Integer,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false);
 			
 			this.AddFldInSub("ES_NFSFolder","HostDirId",CLDBCommon.ESDataTypes.Integer,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false);
-			this.AddFldInSub("ES_NFSFolder","ServerName",CLDBCommon.ESDataTypes.String,"","",0,false,ns_ESCore.CESEnum_SysId.none,true);
-			this.AddFldInSub("ES_NFSFolder","Ip",CLDBCommon.ESDataTypes.String,"","",0,false,ns_ESCore.CESEnum_SysId.none,true);
+			this.AddFldInSub("ES_NFSFolder","ServerName",CLDBCommon.ESDataTypes.String,"","",0,false,CESEnum_SysId.none,true);
+			this.AddFldInSub("ES_NFSFolder","Ip",CLDBCommon.ESDataTypes.String,"","",0,false,CESEnum_SysId.none,true);
 			
-			this.AddFldInSub("ES_NFSFolder","WinUser",CLDBCommon.ESDataTypes.String,"","",0,false,ns_ESCore.CESEnum_SysId.none,true);
-			this.AddFldInSub("ES_NFSFolder","WinUserPwd",CLDBCommon.ESDataTypes.String,"","",0,false,ns_ESCore.CESEnum_SysId.none,true);
+			this.AddFldInSub("ES_NFSFolder","WinUser",CLDBCommon.ESDataTypes.String,"","",0,false,CESEnum_SysId.none,true);
+			this.AddFldInSub("ES_NFSFolder","WinUserPwd",CLDBCommon.ESDataTypes.String,"","",0,false,CESEnum_SysId.none,true);
 
 			this.AddFldInSub("ES_NFSFolder","UpdTime",CLDBCommon.ESDataTypes.DateTime,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false);	
             
@@ -157,7 +157,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-                this.SetErr("Error in ESRestore.CheckDBExists:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");				
+                this.SetErr("Error in ESRestore.CheckDBExists:" +e.Message,CESEnum_ErrType.Customed,"");				
 				return false;
 			}
 		}
@@ -182,7 +182,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-                this.SetErr("Error in ESRestore.Restore:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");
+                this.SetErr("Error in ESRestore.Restore:" +e.Message,CESEnum_ErrType.Customed,"");
 				return false;
 			}
 		}
@@ -226,9 +226,9 @@ namespace ns_ESCore
 				// An unknown application id returns false without setting an error.
 				if(System.String.IsNullOrEmpty(appdb))
 					return false;
-                ESRepo.ESCore.ESNFSFolderRepo.NFSFolderRepo nfs = new ESRepo.ESCore.ESNFSFolderRepo.NFSFolderRepo();
+                NFSFolderRepo nfs = new NFSFolderRepo();
 				nfs.Connect(this.st,appdb,"");
-                ESRepo.ESCore.ESNFSFolderRepo.CESType_FolderFilter filter1 = new ESRepo.ESCore.ESNFSFolderRepo.CESType_FolderFilter();
+                CESType_FolderFilter filter1 = new CESType_FolderFilter();
 				cNFSFolders nfss = nfs.GetAll(filter1);
 				if(nfs.ErrNumber != 0)
 					this.ThrowError(nfs.ErrInfo);
@@ -275,7 +275,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-                this.SetErr("Error in ESRestore.CompareDBwithXML:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");
+                this.SetErr("Error in ESRestore.CompareDBwithXML:" +e.Message,CESEnum_ErrType.Customed,"");
 				return false;
 			}
 		}
@@ -349,7 +349,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-                this.SetErr("Error in ESRestore.ChangeDBAfterRestoreNFSFiles:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");
+                this.SetErr("Error in ESRestore.ChangeDBAfterRestoreNFSFiles:" +e.Message,CESEnum_ErrType.Customed,"");
 				return false;
 			}
 			finally
@@ -375,7 +375,7 @@ namespace ns_ESCore
 					if(ip.IndexOf("127.0.0.1") >-1)
 					{
                         errMsg = ResourceExternal.Name(43914);
-                        this.SetErr(ResourceExternal.Name(43914),ns_ESCore.CESEnum_ErrType.Customed,"");
+                        this.SetErr(ResourceExternal.Name(43914),CESEnum_ErrType.Customed,"");
                         return false;
                     }
 
@@ -387,7 +387,7 @@ namespace ns_ESCore
 					if(System.String.IsNullOrEmpty(diskSzInfo))
 					{
                         errMsg = ResourceExternal.ErrMsg(43915,new string[] { ip }) + " " +NFSCmd.g_oNFSCmd.ErrDesc;
-						this.SetErr(ResourceExternal.ErrMsg(43915,new string[] { ip }) + " " +NFSCmd.g_oNFSCmd.ErrDesc,ns_ESCore.CESEnum_ErrType.Customed,"");
+						this.SetErr(ResourceExternal.ErrMsg(43915,new string[] { ip }) + " " +NFSCmd.g_oNFSCmd.ErrDesc,CESEnum_ErrType.Customed,"");
 						return false;
 					}
 
@@ -415,7 +415,7 @@ namespace ns_ESCore
 					if(node == null)			
 					{
 						errMsg = ResourceExternal.Name(43917) + " " +NFSCmd.g_oNFSCmd.ErrDesc;
-						this.SetErr(ResourceExternal.Name(43917)+" " +NFSCmd.g_oNFSCmd.ErrDesc,ns_ESCore.CESEnum_ErrType.Customed,"");
+						this.SetErr(ResourceExternal.Name(43917)+" " +NFSCmd.g_oNFSCmd.ErrDesc,CESEnum_ErrType.Customed,"");
 						return false;
 					}
 					
@@ -424,7 +424,7 @@ namespace ns_ESCore
 					if(!NFSCmd.g_oNFSCmd.Mk(ip,System.Convert.ToInt32(port),winUser,winUserPwd,path,false))
 					{
 						errMsg = ResourceExternal.Name(43917) + " " +NFSCmd.g_oNFSCmd.ErrDesc;
-						this.SetErr(ResourceExternal.Name(43917)+" " +NFSCmd.g_oNFSCmd.ErrDesc,ns_ESCore.CESEnum_ErrType.Customed,"");
+						this.SetErr(ResourceExternal.Name(43917)+" " +NFSCmd.g_oNFSCmd.ErrDesc,CESEnum_ErrType.Customed,"");
 						return false;
 					}
 					else
@@ -433,7 +433,7 @@ namespace ns_ESCore
 						if(System.String.IsNullOrEmpty(db))
 							return false;
 
-                        ESRepo.ESCore.ESNFSFolderRepo.NFSFolderRepo nfs = new ESRepo.ESCore.ESNFSFolderRepo.NFSFolderRepo();
+                        NFSFolderRepo nfs = new NFSFolderRepo();
 						nfs.Connect(this.st,db,"");
 						nfs.GetOne(0,0,"",folderName,false);
 						if(nfs.ErrNumber != 0)
@@ -456,7 +456,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-                this.SetErr("Error in ESRestore.CheckFolders:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");
+                this.SetErr("Error in ESRestore.CheckFolders:" +e.Message,CESEnum_ErrType.Customed,"");
 				return false;
 			}
 		}
@@ -486,7 +486,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-                this.SetErr("Error in ESRestore.GetESSystemDBPath:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");
+                this.SetErr("Error in ESRestore.GetESSystemDBPath:" +e.Message,CESEnum_ErrType.Customed,"");
 				return "";
 			}
 		}
@@ -509,7 +509,7 @@ namespace ns_ESCore
 				if(System.String.IsNullOrEmpty(appdb))
 					return false;
 
-                ESRepo.ESCore.ESNFSServerRepo.NFSServerRepo nfs = new ESRepo.ESCore.ESNFSServerRepo.NFSServerRepo();
+                NFSServerRepo nfs = new NFSServerRepo();
 				nfs.Connect(this.st,appdb,"");
 				
 				// Host information is updated before the folder path, and a failure in either one
@@ -518,7 +518,7 @@ namespace ns_ESCore
 				if(!ret2)
 					this.ThrowError(nfs.ErrInfo);
 				
-				ESRepo.ESCore.ESNFSFolderRepo.NFSFolderRepo nfs2 = new ESRepo.ESCore.ESNFSFolderRepo.NFSFolderRepo();
+				NFSFolderRepo nfs2 = new NFSFolderRepo();
 				nfs2.Connect(this.st,appdb,"");
 
 				
@@ -531,7 +531,7 @@ namespace ns_ESCore
 			}
 			catch(Exception e)
 			{
-				this.SetErr("Error in ESRestore.ChangeDBAfterRestoreSystemNFS:" +e.Message,ns_ESCore.CESEnum_ErrType.Customed,"");
+				this.SetErr("Error in ESRestore.ChangeDBAfterRestoreSystemNFS:" +e.Message,CESEnum_ErrType.Customed,"");
 				return false;
 			}
 			finally

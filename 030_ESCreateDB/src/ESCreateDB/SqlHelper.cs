@@ -6,7 +6,6 @@ using System.Globalization;
 using System.Text.RegularExpressions;
 using System.Data;
 using System.Windows.Forms;
-using ESAnalysis.Common;
 namespace  ESCreateDB
 {
     /// <summary>
@@ -1453,7 +1452,7 @@ namespace  ESCreateDB
             if (isFullMatch || slist.Length == 1)
             {
                 str = "%" + str + "%";
-                DBHelper.SetCol(ref pars, "<likestr>", str);
+                DBHelper.SetCol(ref pars, "<likestr>", str, CLDBCommon.ESDataTypes.String);
                 sql = fldName + " like <likestr> ESCAPE '''' ";
                 sql = MakeSql(sql, pars, dbms);
 
@@ -1466,7 +1465,7 @@ namespace  ESCreateDB
                     string s = slist[i].Trim();
                     if (string.IsNullOrEmpty(s)) continue;
                     s = "%" + s + "%";
-                    DBHelper.SetCol(ref pars, "<likestr" + i + ">", s);
+                    DBHelper.SetCol(ref pars, "<likestr" + i + ">", s, CLDBCommon.ESDataTypes.String);
                     Pubfunc.f_appItemToList(fldName + " like <likestr" + i + "> ESCAPE '''' ", ref sql, " and ");
                 }
                 if (!string.IsNullOrEmpty(sql))

@@ -1,9 +1,7 @@
 using System;
 using System.Diagnostics;
 using CLDBCommon;
-using esCore;
 using System.Data.SqlClient;
-using ClESPubMethodSet;
 using ESBO;
 
 
@@ -268,7 +266,7 @@ namespace ESBO
                 }
                 // Saved values are refreshed only after a successful commit, so a failed save
                 // leaves the old InnerType in place for comparison on the next try.
-                x.AfterSave_();
+                x.__n280381b4c8703632d91e387f();
                 return true;
             }
             catch (Exception e)

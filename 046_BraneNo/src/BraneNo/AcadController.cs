@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 using System.ComponentModel;
 using System.Reflection;
 using System.Diagnostics;
-using EvveDor_x64;
+using EvveDor;
 
 namespace BraneNo
 {
@@ -109,7 +109,14 @@ namespace BraneNo
         public AcadController()
         {
             IMessageFilter rFilter;
-            CoRegisterMessageFilter(this, out rFilter);
+            try
+            {
+                CoRegisterMessageFilter(this, out rFilter);
+            }
+            catch (DllNotFoundException)
+            {
+                // Without COM (no ole32) there are no cross-process calls to filter.
+            }
         }
         #endregion
 
@@ -228,9 +235,8 @@ namespace BraneNo
             // failure can be located, e.g. "step = 4" means GetInterfaceObject threw.
             var nStep = 0;
             var progId = CaxRegistry.GetProgId(DocType, caxVersion);
-            var addinProgId = CaxRegistry.GetAddinProgId(DocType, caxVersion);
+            var addinProgId = CaxRegistry.GetAddInProgId(DocType, caxVersion);
             Logger.LogDebug(String.Format("caxVersion={0}, progId={1}, addInProgId={2}", caxVersion, progId, addinProgId), LOG_FILE, true, "");
-            var type = Type.GetTypeFromProgID(progId);
             //创建/返回CAX应用对象
             if (getExistsCaxApp) 
             {
@@ -249,8 +255,7 @@ namespace BraneNo
                 //创建AutoCAD对象
                 try
                 {
-                    // The second argument allows a non-public default constructor.
-                    m_objCaxApp = Activator.CreateInstance(type, true);
+                    m_objCaxApp = Microsoft.VisualBasic.Interaction.CreateObject(progId);
                     Logger.LogDebug("after CreateInstance", LOG_FILE, true, "");
                 }
                 catch (Exception e)
@@ -323,7 +328,7 @@ namespace BraneNo
 
                 nStep = 5;
                 //得到工作方式
-                var sWorkMode = CaxRegistry.GetDD(DocType);
+                var sWorkMode = CaxRegistry.LoadLocalizedXml(DocType);
                 Logger.LogDebug("after GetDD", LOG_FILE, true, "");
 
                 nStep = 6;

@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using EvveDor_x64;
+using EvveDor;
 
 namespace BraneNo
 {
@@ -92,6 +92,21 @@ namespace BraneNo
             m_oFileOpenManipulationHandler(handleOfCaxApp, filePathName);
         }
 
+        /// <summary>
+        /// The controllers table, the type names and the shared event source, whose events are
+        /// handed on to this factory's events.
+        /// </summary>
+        static CaxControllerFactory()
+        {
+            DOC_TYPE_NAME = new Dictionary<int, string> { { 1, "AutoCAD" }, { 2, "Pro/Engineer" }, { 3, "SolidWorks" } };
+            m_hControllers = new Dictionary<string, ICaxController>();
+            m_oCaxEventSrc = new CCaxEventSrcClass();
+            m_oCaxEventSrc.ClickMenu += OnCaxEventSrcClickMenu;
+            m_oCaxEventSrc.AppQuit += OnCaxEventSrcAppQuit;
+            m_oCaxEventSrc.FileNew += OnCaxEventSrcFileNew;
+            m_oCaxEventSrc.FileOpen += OnCaxEventSrcFileOpen;
+        }
+
         private static int gnErrNumber;
 
         public static int ErrNumber
@@ -124,7 +139,7 @@ namespace BraneNo
             ICaxController Ctrl = null;
             // Returns an empty or null string when no installed version matches, which ends
             // creation with an error.
-            var installedCaxVer = CaxRegistry.FindInstalledVersion(docType, caxVersion);
+            var installedCaxVer = CaxRegistry.SelectVersion(docType, caxVersion);
             if (string.IsNullOrEmpty(installedCaxVer))
             {
                 // DOC_TYPE_NAME is indexed directly, so a docType missing from it throws
@@ -132,7 +147,7 @@ namespace BraneNo
                 SetError(-1, "未从注册表中找到已安装的 " + DOC_TYPE_NAME[docType]);
                 return null;
             }
-            string esCaxVer = CaxRegistry.Cax2EsCaxVersion(docType, installedCaxVer);
+            string esCaxVer = CaxRegistry.GetEsProductName(docType, installedCaxVer);
             if (string.IsNullOrEmpty(esCaxVer))
             {
                 SetError(-1, "还不支持此版本 " + installedCaxVer);
@@ -193,13 +208,13 @@ namespace BraneNo
 
         public static string GetCurVer(int docType)
         {
-            string docVer = CaxRegistry.FindInstalledVersion(docType, "");
+            string docVer = CaxRegistry.SelectVersion(docType, "");
             return docVer;
         }
 
         public static string GetVers()
         {
-            return CaxRegistry.GetAllCaxVers();
+            return CaxRegistry.BuildProductsXml();
         }
 
         /// <summary>

@@ -1,4 +1,4 @@
-using EvveDor_x64;
+using EvveDor;
 
 namespace BraneNo
 {
@@ -8,6 +8,12 @@ namespace BraneNo
 	/// </summary>
 	public interface ICaxController
 	{
+		string HandleOfCaxApp { get; }
+		int DocType { get; set; }
+		string EsCaxVersion { get; set; }
+		int ErrNumber { get; }
+		string ErrDesc { get; }
+
 		bool CreateMenu(string menuDef);
 		bool ConnectApplication(bool getExistsCaxApp, string caxVersion, string appName, CCaxEventSrcClass caxEventSrc, string workDir);
 		bool OpenFile(string filePath);

@@ -4,7 +4,7 @@ using System.Linq;
 using System.IO;
 using System.Reflection;
 using System.Runtime.InteropServices;
-using EvveDor_x64;
+using EvveDor;
 using Process = System.Diagnostics.Process;
 using Microsoft.Win32;
 
@@ -94,13 +94,10 @@ namespace BraneNo
 			#region 获取 CaxProgId和 CaxAddInProgId
             // The program id depends on the requested version, while the add-in id is looked up
             // with EsCaxVersion, so that property must be set before connecting.
-            string caxProgId = CaxRegistry.GetProgramIDFromCaxDD(this.DocType, caxVersion);
-            string addInProgId = CaxRegistry.GetAddInProgIDFromCaxDD(this.DocType, this.EsCaxVersion);
+            string caxProgId = CaxRegistry.GetProgId(this.DocType, caxVersion);
+            string addInProgId = CaxRegistry.GetAddInProgId(this.DocType, this.EsCaxVersion);
             Logger.WriteLogInfo(string.Format("caxVersion={0}, progId={1}, addInProgId={2}", caxVersion, caxProgId, addInProgId), "ces_cax_log.txt", true, "");
 
-			// Resolved before the attach attempt so the same type can be used for CreateInstance
-			// if attaching fails.
-			Type caxType = Type.GetTypeFromProgID(caxProgId);
 			if (getExistsCaxApp)
 			{
 				try
@@ -121,7 +118,7 @@ namespace BraneNo
                 try
                 {
                     // The second argument allows a non-public default constructor on the COM type.
-                    m_caxApplication = System.Activator.CreateInstance(caxType, true);
+                    m_caxApplication = Microsoft.VisualBasic.Interaction.CreateObject(caxProgId);
                     Logger.WriteLogInfo("after CreateInstance", "ces_cax_log.txt", true, "");
                 }
                 catch
@@ -181,7 +178,7 @@ namespace BraneNo
                 Logger.WriteLogInfo("after GetAddInObject", "ces_cax_log.txt", true, "");
 
                 //设置字典
-				string ddText = CaxRegistry.GetDDForCaxType(this.DocType);
+				string ddText = CaxRegistry.LoadLocalizedXml(this.DocType);
                 Logger.WriteLogInfo("after GetDD", "ces_cax_log.txt", true, "");
 
                 // The add-in receives the dictionary, handle, event source and working directory

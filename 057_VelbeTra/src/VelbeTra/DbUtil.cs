@@ -6,12 +6,9 @@ using System.Runtime.InteropServices;
 using System.Web;
 using System.Web.Caching;
 using System.Web.SessionState;
-using CLEncrypt;
 using System.Net.NetworkInformation;
 using System.Data.OracleClient;
 using System.Globalization;
-using Interop.CoESDBWrapperLib;
-using DorroVio.WK.Common;
 using Newtonsoft.Json;
 using CLDBCommon;
 

@@ -1,5 +1,4 @@
 using System.Runtime.InteropServices;
-using Cn.Com.Easy.Server.Basic.Errors;
 
 namespace VelbeTra
 {

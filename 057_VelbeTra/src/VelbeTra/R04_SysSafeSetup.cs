@@ -1,4 +1,3 @@
-using DorroVio.WK.Common;
 
 namespace VelbeTra
 {
@@ -27,6 +26,7 @@ namespace VelbeTra
         CustomView
     }
 
+#if DUPLICATE_COPY // 028's CommonLib copy is built
     /// <summary>
     /// No explicit values are given, so Succ is 0 and Fail is 1. Reordering the members swaps the
     /// stored meaning.
@@ -35,9 +35,11 @@ namespace VelbeTra
     {
         Succ, Fail
     }
+#endif
 
     #endregion
 
+#if DUPLICATE_COPY // 028_ES/src/ESHomeRepo.cs is the fuller copy
     /// <summary>
     /// 位于系统面板下方的存放各类系统安全型参数的类
     /// </summary>
@@ -54,4 +56,5 @@ namespace VelbeTra
             Undefined = -1
         }
     }
+#endif
 }

@@ -13,9 +13,18 @@ namespace VelbeTra
 
         public const string cstRegKey_im = @"Software\Cynoren\eTALK";
         public const string cstRegKey_imX64 = @"Software\Wow6432Node\Cynoren\eTALK";
+        public static RegistryKey HKEY_LOCAL_MACHINE = Registry.LocalMachine;
+
         /// <summary>
-        /// This static starts out null and has to be assigned before any code reads it.
+        /// The value of name under root\subKey as text; empty when the key or the value is missing.
         /// </summary>
-        public static RegistryKey HKEY_LOCAL_MACHINE;
+        public static string GetRegKeyValue(RegistryKey root, string subKey, string name)
+        {
+            using (RegistryKey key = root.OpenSubKey(subKey))
+            {
+                object v = key == null ? null : key.GetValue(name);
+                return v == null ? "" : v.ToString();
+            }
+        }
     }
 }

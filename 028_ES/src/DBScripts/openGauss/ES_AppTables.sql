@@ -637,6 +637,13 @@ create table if not exists ES_Dept (
     DeptName varchar(50),
     FullName varchar,
     DeptId int,
+    DispName varchar,
+    Path varchar,
+    SuperId int,
+    IsOrg int,
+    IsOuter int,
+    OrdNum int,
+    LinkId int,
     primary key (DeptId)
 )
 ;
@@ -3107,7 +3114,14 @@ create table if not exists ES_WordSubTmpAdd (
 create table if not exists ES_WorkFlow (
     RtId varchar(20),
     PId int,
-    PSpec bytea
+    PSpec bytea,
+    PName varchar(50),
+    PDesc varchar(500),
+    Enable int,
+    ShowSelf int,
+    Graphic text,
+    UpdTime timestamp,
+    primary key (PId)
 )
 ;
 create table if not exists ES_WorkItem (
@@ -3497,16 +3511,25 @@ select a.*, j1.RtName
 from ES_RtfLink a
 left join ES_Tmp j1 on j1.rtid = a.rtid
 ;
--- ES_v_Rtfs: the code names no source for DataType, FldName, FldNo, BaseType, InnerType, IsIdentity, IfPk, PicType, L, D, Style, DataEncrypt, IsVirtual, DataDecrypt, TimeFmt, OpCondSpec, SpecialBaseType, IsUrl, FileSizeLimit, FileExt, Is2dBarcode, IsSignature, IsOCR, LocType, IgnoreChar, AutoCompress, DtRefName, StdBuiltInId, AutoIdGen, StdMia; NULL here.
+-- ES_v_Rtfs: a template field with its base field (ES_DataField), data table, table style (ES_Rtts) and fill
+-- standard. The code names no source for D, TimeFmt, OpCondSpec, SpecialBaseType, IsUrl, FileSizeLimit, FileExt,
+-- Is2dBarcode, IsSignature, IsOCR, LocType, IgnoreChar, AutoCompress, StdBuiltInId, AutoIdGen, StdMia; NULL here.
 create or replace view ES_v_Rtfs as
-select a.*, j1.DtId, j2.RealName, j3.RtName, j1.DtName, j3.State, j1.StdName, cast(null as varchar) as DataType, cast(null as varchar(100)) as FldName, cast(null as int) as FldNo, cast(null as int) as BaseType, cast(null as varchar) as InnerType, cast(null as int) as IsIdentity, cast(null as int) as IfPk, cast(null as varchar) as PicType, cast(null as int) as L, cast(null as int) as D, cast(null as int) as Style, cast(null as int) as DataEncrypt, cast(null as int) as IsVirtual, cast(null as int) as DataDecrypt, cast(null as int) as TimeFmt, cast(null as varchar(3000)) as OpCondSpec, cast(null as int) as SpecialBaseType, cast(null as int) as IsUrl, cast(null as varchar) as FileSizeLimit, cast(null as varchar) as FileExt, cast(null as int) as Is2dBarcode, cast(null as int) as IsSignature, cast(null as int) as IsOCR, cast(null as int) as LocType, cast(null as varchar) as IgnoreChar, cast(null as int) as AutoCompress, cast(null as varchar) as DtRefName, cast(null as int) as StdBuiltInId, cast(null as int) as AutoIdGen, cast(null as int) as StdMia
+select a.*, f.DtId, j2.RealName, j3.RtName, j2.DtName, j2.State, j1.StdName, f.DataType, f.FldName, f.FldNo, f.BaseType, f.InnerType,
+    cast(f.IsIdentity as int) as IsIdentity, cast(f.IfPk as int) as IfPk, f.PicType, f.L, cast(null as int) as D, t.Style, f.DataEncrypt,
+    f.IsVirtual, f.DataDecrypt, cast(null as int) as TimeFmt, cast(null as varchar(3000)) as OpCondSpec, cast(null as int) as SpecialBaseType,
+    cast(null as int) as IsUrl, cast(null as varchar) as FileSizeLimit, cast(null as varchar) as FileExt, cast(null as int) as Is2dBarcode,
+    cast(null as int) as IsSignature, cast(null as int) as IsOCR, cast(null as int) as LocType, cast(null as varchar) as IgnoreChar,
+    cast(null as int) as AutoCompress, j2.RefName as DtRefName, cast(null as int) as StdBuiltInId, cast(null as int) as AutoIdGen, cast(null as int) as StdMia
 from ES_Rtfs a
+left join ES_DataField f on f.fldid = a.fldid
+left join ES_DataTable j2 on j2.dtid = f.dtid
+left join ES_Rtts t on t.rttid = a.rttid
 left join ES_FillStd j1 on j1.stdid = a.stdid
-left join ES_DataTable j2 on j2.dtid = j1.dtid
 left join ES_Tmp j3 on j3.rtid = a.rtid
 ;
 create or replace view ES_v_Rtts as
-select a.*, j1.DtName, j1.RealName, j2.State, j1.DsId, j3.DsName, j1.RefName, j3.SupportTrans, j1.BuiltIn, j2.RtName, j4.SheetName, j3.DBmsType
+select a.*, j1.DtName, j1.RealName, j1.State, j1.DsId, j3.DsName, j1.RefName, j3.SupportTrans, j1.BuiltIn, j2.RtName, j4.SheetName, j3.DBmsType
 from ES_Rtts a
 left join ES_DataTable j1 on j1.dtid = a.dtid
 left join ES_Tmp j2 on j2.rtid = a.rtid
@@ -3606,9 +3629,10 @@ create or replace view ES_v_URuleFill as
 select a.*
 from ES_URuleFill a
 ;
--- ES_v_User: the code names no source for Path, FpEnabled, SleepMn; NULL here.
+-- ES_v_User: the code names no source for FpEnabled; NULL here. SleepMn: minutes since LockDate.
 create or replace view ES_v_User as
-select a.*, j1.DeptNo, j1.DeptName, j1.FullName as DeptFullName, j2.FpTemplate1, j2.FpTemplate2, cast(null as varchar) as Path, cast(null as int) as FpEnabled, cast(null as int) as SleepMn
+select a.*, j1.DeptNo, j1.DeptName, j1.FullName as DeptFullName, j2.FpTemplate1, j2.FpTemplate2, j1.Path, cast(null as int) as FpEnabled,
+    cast(floor(extract(epoch from (localtimestamp - a.LockDate)) / 60) as int) as SleepMn
 from ES_User a
 left join ES_Dept j1 on j1.deptid = a.deptid
 left join ES_UserOption j2 on j2.userid = a.userid
@@ -3638,15 +3662,15 @@ create or replace view ES_v_View as
 select a.*, cast(null as varchar) as Path, cast(null as varchar) as ClassFullName
 from ES_ViewTable a
 ;
--- ES_v_VirtualWi: the code names no source for TId; NULL here.
 create or replace view ES_v_VirtualWi as
-select a.*, cast(null as int) as TId
+select a.*, w.TId
 from ES_VirtualWi a
+left join ES_WorkItem w on w.wiid = a.wiid
 ;
--- ES_v_VWiGroup: the code names no source for TId, SubState; NULL here.
 create or replace view ES_v_VWiGroup as
-select a.*, cast(null as int) as TId, cast(null as int) as SubState
+select a.*, w.TId, w.State as SubState
 from ES_VWiGroup a
+left join ES_WorkItem w on w.wiid = a.subwiid
 ;
 -- ES_v_WebApi: the code names no source for Path, ClassName, ClassFullName; NULL here.
 create or replace view ES_v_WebApi as
@@ -3702,4 +3726,192 @@ insert into ES_Role (RoleId, RoleName, BuiltIn) select 1, 'Administrators', 1 wh
 insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState) select 1, 0, 1, 'Admin', 'Admin', '', 0 where not exists (select 1 from ES_User where UserId = 1)
 ;
 insert into ES_UserRole (UserId, RoleId) select 1, 1 where not exists (select 1 from ES_UserRole where UserId = 1 and RoleId = 1)
+;
+-- Work items (cProcInstRepo, cWorkItemRepo): State 0 waiting, 1 open, 2 done; the task (ES_WfTask) gives the
+-- template, name and task flags, the case (ES_RepCase) its lock state and last filler.
+-- ES_v_Wi_todo: the code names no source for _todoUserCanDel; NULL here.
+create or replace view ES_v_Wi_todo as
+select k.TName, w.CreByName, w.CreDate, w.WiDesc, w.DlDate, t.UserId as TodoUserId, k.RtId, w.PiId as _piId, w.RcId as _rcId,
+    w.WiId as _wiId, w.State1 as _state1, w.DlDate as _dlDate, w.IsFirst as _First, c.LockState as _lockState,
+    c.LockDeleteState as _lockDeleteState, c.LstFillerName as _lstFiller, k.DelFlag as _del, 1 as _canWatchWfProc,
+    t.HaveRead as _read, w.TId as _tId, k.CanReturn as _canReturn, k.SaveRetData as _saveRetData, cast(null as int) as _todoUserCanDel
+from ES_WorkItem w
+join ES_WiTodo t on t.wiid = w.wiid
+left join ES_WfTask k on k.tid = w.tid
+left join ES_RepCase c on c.rcid = w.rcid
+where w.State = 0
+;
+create or replace view ES_v_Wi_done as
+select k.TName, w.CreByName, w.CreDate, w.WiDesc, w.DlDate, w.ComDate, w.ComByName_A, w.ComBy, k.RtId, w.PiId as _piId,
+    w.ComDate as _comDate, w.RcId as _rcId, w.WiId as _wiId, w.State1 as _state1, w.DlDate as _dlDate, w.IsFirst as _First,
+    c.LockState as _lockState, c.LockDeleteState as _lockDeleteState, c.LstFillerName as _lstFiller, k.DelFlag as _del, 1 as _canWatchWfProc
+from ES_WorkItem w
+left join ES_WfTask k on k.tid = w.tid
+left join ES_RepCase c on c.rcid = w.rcid
+where w.State = 2
+;
+create or replace view ES_v_Wi_open as
+select k.TName, w.CreByName, w.CreDate, w.WiDesc, w.DlDate, w.CheckoutBy, k.RtId, w.PiId as _piId, w.RcId as _rcId,
+    w.WiId as _wiId, w.State1 as _state1, w.DlDate as _dlDate, w.IsFirst as _First, c.LockState as _lockState,
+    c.LockDeleteState as _lockDeleteState, c.LstFillerName as _lstFiller, k.DelFlag as _del, 1 as _canWatchWfProc
+from ES_WorkItem w
+left join ES_WfTask k on k.tid = w.tid
+left join ES_RepCase c on c.rcid = w.rcid
+where w.State = 1
+;
+create or replace view ES_v_Witodo as
+select t.WiId, t.UserId, u.UserName, u.AccState, u.Email, u.OrdNum
+from ES_WiTodo t
+join ES_User u on u.userid = t.userid
+;
+create or replace view ES_v_WiOpenState as
+select w.WiId, w.State, c.OpenState, c.OpenByName, c.OpenBy as OpenById, k.IfReadOnly, w.CheckoutBySesId, w.WiType
+from ES_WorkItem w
+left join ES_WfTask k on k.tid = w.tid
+left join ES_RepCase c on c.rcid = w.rcid
+;
+-- ES_v_WiList: the code names no source for IfRemind, ReUnit, ReNum; NULL here.
+create or replace view ES_v_WiList as
+select w.RcId, w.WiId, k.TName, k.TName as TaskName, w.CreByName, w.CreBy, w.CreDate, w.WiDesc, w.DlDate, w.ComDate, w.State,
+    w.State1, w.TId, k.PId, w.PiId, w.WiType, w.ComBy, w.ComByName, w.CheckoutBy, w.CheckoutByName, k.RtId, k.IfReadOnly,
+    w.ComByName_A, w.RtnBy, w.RtnByName, w.RtnTime, w.IsFirst, w.RmdTime, cast(null as int) as IfRemind, cast(null as int) as ReUnit,
+    cast(null as int) as ReNum, k.DelFlag, p.HasGrp, w.AutoCommit, k.LogoutAfterCommit, k.SaveRetData, w.RemindText
+from ES_WorkItem w
+left join ES_WfTask k on k.tid = w.tid
+left join ES_Tmp p on p.rtid = k.rtid
+;
+create or replace view ES_v_NextWi_1 as
+select l.PrevWiId, w.WiId, w.WiType, w.State, w.State1, w.ComByName, w.IsFirst, k.IfReadOnly, k.RtId
+from ES_WiLink l
+join ES_WorkItem w on w.wiid = l.wiid
+left join ES_WfTask k on k.tid = w.tid
+;
+create or replace view ES_v_PrevWi as
+select l.WiId as NextWi, w.WiId, w.WiType, w.TId, k.TName, w.State
+from ES_WiLink l
+join ES_WorkItem w on w.wiid = l.prevwiid
+left join ES_WfTask k on k.tid = w.tid
+;
+create or replace view ES_v_PrevWiLstComDate as
+select l.WiId, max(w.ComDate) as PrevLstComDate
+from ES_WiLink l
+join ES_WorkItem w on w.wiid = l.prevwiid
+group by l.WiId
+;
+-- ES_v_WiLinkDesc: the code names no source for LinkDesc; NULL here.
+create or replace view ES_v_WiLinkDesc as
+select w.PiId, l.PrevWiId, l.WiId, cast(null as varchar) as LinkDesc
+from ES_WiLink l
+join ES_WorkItem w on w.wiid = l.wiid
+;
+create or replace view ES_v_WiLinkRc as
+select w.PiId, p.RcId as FromRcId, w.RcId as ToRcId
+from ES_WiLink l
+join ES_WorkItem w on w.wiid = l.wiid
+join ES_WorkItem p on p.wiid = l.prevwiid
+where p.RcId <> w.RcId
+;
+create or replace view ES_v_WfSelfAclUser as
+select a.PId, a.UserId
+from ES_WfSelfAcl a
+;
+-- ES_v_WfStarter, ES_v_WiUserInfo: the code names no source for OrgId; NULL here.
+create or replace view ES_v_WfStarter as
+select c.PiId, c.InitUser as UserId, u.DeptId, cast(null as int) as OrgId
+from ES_WfCase c
+left join ES_User u on u.userid = c.inituser
+;
+create or replace view ES_v_WfStarterByRc as
+select w.PiId, w.CreByName, w.RcId
+from ES_WorkItem w
+where w.IsFirst = 1
+;
+create or replace view ES_v_WiUserInfo as
+select u.UserId, u.DeptId, cast(null as int) as OrgId
+from ES_User u
+;
+-- A user's roles: one row per role and, for a role scoped to departments, per department.
+create or replace view ES_v_UserRole_0 as
+select ur.RoleId, ur.UserId, u.UserName, u.UserLogin, ur.DeptScope, d.DeptId, dp.DeptName, u.DeptId as UserDeptId, r.RoleName, r.BuiltIn
+from ES_UserRole ur
+join ES_User u on u.userid = ur.userid
+join ES_Role r on r.roleid = ur.roleid
+left join ES_UserRole_Dept d on d.userid = ur.userid and d.roleid = ur.roleid
+left join ES_Dept dp on dp.deptid = d.deptid
+;
+create or replace view ES_v_UserRole as
+select a.RoleId, a.RoleName, a.UserId, a.UserName, a.UserLogin, a.DeptScope, a.DeptId, a.DeptName, a.UserDeptId, a.BuiltIn as RoleBuiltIn,
+    dp.DeptNo, dp.FullName as DeptFullName
+from ES_v_UserRole_0 a
+left join ES_Dept dp on dp.deptid = a.deptid
+;
+create or replace view ES_v_WiLink as
+select l.PrevWiId, l.WiId
+from ES_WiLink l
+;
+-- ES_v_Todo (TodoRepository, ESTodoNums): one row per waiting work item and to-do user.
+create or replace view ES_v_Todo as
+select w.RcId, w.WiId, w.PiId, w.TId as TaskId, w.WiType, w.WiDesc, w.State, w.DlDate, t.UserId, k.RtId, w.CreDate, u.UserLogin, u.UserName,
+    (select l.PrevWiId from ES_WiLink l where l.WiId = w.WiId limit 1) as PrevWiId, p.RtName, k.TName as TaskName, k.IfReadOnly,
+    k.CanReturn, w.IsFirst, w.RemindText
+from ES_WorkItem w
+join ES_WiTodo t on t.wiid = w.wiid
+left join ES_User u on u.userid = t.userid
+left join ES_WfTask k on k.tid = w.tid
+left join ES_Tmp p on p.rtid = k.rtid
+where w.State = 0
+;
+-- ES_v_WftUserRole (the users of a task given by role): the code names no source for RtId; NULL here.
+create or replace view ES_v_WftUserRole as
+select ur.UserId, ur.RoleId, r.BuiltInId, cast(null as varchar(20)) as RtId, u.AccState, u.DeptId
+from ES_UserRole ur
+join ES_User u on u.userid = ur.userid
+join ES_Role r on r.roleid = ur.roleid
+;
+-- ES_v_DeptOrg (read with every user): a department's organisation, its nearest department (itself included)
+-- marked IsOrg along its Path.
+create or replace view ES_v_DeptOrg as
+select d.DeptId, o.DeptId as OrgId, o.DeptNo as OrgNo, o.DeptName as OrgName, o.FullName as OrgFullName, o.Path as OrgPath
+from ES_Dept d
+left join lateral (select x.* from ES_Dept x where x.IsOrg = 1 and d.Path like x.Path || '%' order by length(x.Path) desc limit 1) o on true
+;
+-- ES_v_UserSysRole: the code names no source for the system role flags; NULL here.
+create or replace view ES_v_UserSysRole as
+select u.UserId, cast(null as int) as IsAdmin, cast(null as int) as IsDesigner, cast(null as int) as IsDeptAdmin, cast(null as int) as IsDBAdmin,
+    cast(null as int) as IsAuthAdmin, cast(null as int) as IsProcAdmin, cast(null as int) as IsNoticeAdmin, cast(null as int) as IsDocAdmin,
+    cast(null as int) as IsDocUser, cast(null as int) as IsOwner, cast(null as int) as IsLogAdmin, cast(null as int) as IsNFSAdmin,
+    cast(null as int) as IsDeptNFSAdmin, cast(null as int) as IsAIUser
+from ES_User u
+;
+create or replace view ES_v_UserMgr as
+select m.UserId, m.MgrId
+from ES_UserMgr m
+;
+create or replace view ES_v_SessionUser as
+select s.UserId, s.SesId
+from ESSystem.ES_SesLog s
+;
+create or replace view ES_v_TmpDesigner as
+select t.RtId, a.UserId, u.UserName, a.Qry, a.Rewrite, a.Map, a.Dgn
+from ES_DesignAcl a
+join ES_Tmp t on t.objid = a.objid
+left join ES_User u on u.userid = a.userid
+;
+-- ES_v_RtfMatchOnSameFld: the fields of other templates on the same base field.
+create or replace view ES_v_RtfMatchOnSameFld as
+select a.FldId, b.RtfId, b.RtId as RtId1, t.RtName as RtName1, f.FldName, a.RttId
+from ES_Rtfs a
+join ES_Rtfs b on b.fldid = a.fldid and b.rtid <> a.rtid
+left join ES_Tmp t on t.rtid = b.rtid
+left join ES_DataField f on f.fldid = a.fldid
+;
+-- ESUserRepo.Save puts a new user under the department numbered _root (_out for outer staff); department ids
+-- continue from 2 (ES_SysId 2, SysIdDeptId).
+insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 1, '_root', '_root', '_root', '1.', 0, 0, 1
+where not exists (select 1 from ES_Dept where DeptNo = '_root')
+;
+insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 2, '_out', '_out', '_out', '2.', 0, 1, 2
+where not exists (select 1 from ES_Dept where DeptNo = '_out')
+;
+insert into ES_SysId (idName, maxId) select 2, 2 where not exists (select 1 from ES_SysId where idName = 2)
 ;

@@ -169,12 +169,15 @@ create table if not exists ES_SesLog (
     ModuName varchar(50),
     ServerName varchar(50),
     AuthToken varchar,
+    AuthTokenExpire timestamp,
     primary key (SesId)
 )
 ;
 create table if not exists ES_SysId (
     idName int,
-    maxId int
+    maxId int,
+    maxDate timestamp,
+    primary key (idName)
 )
 ;
 create table if not exists ES_User (
@@ -251,4 +254,24 @@ create table if not exists ES_UserPwdHis (
 insert into ES_HomeInfo (Id) select 1 where not exists (select 1 from ES_HomeInfo)
 ;
 insert into ES_GlobalSafe (Id) select 1 where not exists (select 1 from ES_GlobalSafe)
+;
+-- DBHelper.GetSysId runs "GetNewId idName, n": the first of n new ids of the counter idName (ES_SysId),
+-- whose row is made at 0 when missing.
+create or replace function GetNewId(p_idName int, p_n int) returns table (newId int) as $$
+begin
+    insert into ES_SysId (idName, maxId) select p_idName, 0 where not exists (select 1 from ES_SysId where idName = p_idName);
+    return query update ES_SysId set maxId = maxId + greatest(p_n, 1) where idName = p_idName returning maxId - greatest(p_n, 1) + 1;
+end
+$$ language plpgsql
+;
+-- DBHelper.GetSysId_s runs "GetNewId_s idName, n": the first of n numbers of the day (the counter starts again
+-- each day), the day, the digit count (0: the caller's 6) and the prefix; the caller writes prefix + yyyyMMdd + number.
+create or replace function GetNewId_s(p_idName int, p_n int) returns table (newId int, idDate timestamp, noNum int, prefix varchar) as $$
+begin
+    insert into ES_SysId (idName, maxId, maxDate) select p_idName, 0, current_date where not exists (select 1 from ES_SysId where idName = p_idName);
+    update ES_SysId set maxId = 0, maxDate = current_date where idName = p_idName and (maxDate is null or maxDate < current_date);
+    return query update ES_SysId set maxId = maxId + greatest(p_n, 1) where idName = p_idName
+        returning maxId - greatest(p_n, 1) + 1, maxDate, 0, cast('' as varchar);
+end
+$$ language plpgsql
 ;

@@ -533,9 +533,11 @@ create or replace view ES_v_TmpNotice as
 select a.*, cast(null as varchar) as Db
 from ES_TmpNotice a
 ;
--- ES_v_User: the code names no source for DeptNo, DeptName, DeptFullName, Path, FpEnabled, FpTemplate1, FpTemplate2, SleepMn; NULL here.
+-- ES_v_User: the code names no source for DeptNo, DeptName, DeptFullName, Path, FpEnabled, FpTemplate1, FpTemplate2; NULL here.
+-- SleepMn: minutes since LockDate.
 create or replace view ES_v_User as
-select a.*, cast(null as varchar) as DeptNo, cast(null as varchar) as DeptName, cast(null as varchar) as DeptFullName, cast(null as varchar) as Path, cast(null as int) as FpEnabled, cast(null as varchar) as FpTemplate1, cast(null as varchar) as FpTemplate2, cast(null as int) as SleepMn
+select a.*, cast(null as varchar) as DeptNo, cast(null as varchar) as DeptName, cast(null as varchar) as DeptFullName, cast(null as varchar) as Path, cast(null as int) as FpEnabled, cast(null as varchar) as FpTemplate1, cast(null as varchar) as FpTemplate2,
+    cast(floor(extract(epoch from (localtimestamp - a.LockDate)) / 60) as int) as SleepMn
 from ES_User a
 ;
 create or replace view ES_v_WxApp as
@@ -552,4 +554,25 @@ from ES_WxMp a
 insert into es_sysId (idName, maxId) select 1, 0 where not exists (select 1 from es_sysId where idName = 1)
 ;
 insert into ES_SysInfo (Id) select 1 where not exists (select 1 from ES_SysInfo)
+;
+-- ESSessionRepo.BeginOne runs "ES_p_newSession computer, ip, appDb, userId, loginType, openId, authToken,
+-- authTokenExpire, serverName": a session row in ES_SesLog with a new SesId (counter SysIdSesId, 14), the
+-- application of appDb and the user's login and name from that application's ES_User; returns the SesId.
+create or replace function ES_p_newSession(p_computer varchar, p_ip varchar, p_appDb varchar, p_userId int, p_loginType int,
+    p_openId varchar, p_authToken varchar, p_authTokenExpire timestamp, p_serverName varchar) returns table (sesId varchar) as $$
+declare
+    v_sesId int;
+    v_login varchar;
+    v_name varchar;
+begin
+    select g.newId into v_sesId from GetNewId(14, 1) g;
+    if p_appDb is not null and p_appDb <> '' then
+        execute format('select UserLogin, UserName from %I.ES_User where UserId = $1', lower(p_appDb)) into v_login, v_name using p_userId;
+    end if;
+    insert into ES_SesLog (SesId, AppId, Computer, Ip, BeginTime, UserLogin, UserId, UserName, LastActTime, LoginType, ServerName, AuthToken, AuthTokenExpire)
+    select v_sesId, (select a.AppId from ES_Application a where lower(a.Db) = lower(p_appDb) limit 1), p_computer, p_ip, localtimestamp,
+        v_login, p_userId, v_name, localtimestamp, p_loginType, p_serverName, p_authToken, p_authTokenExpire;
+    return query select cast(v_sesId as varchar);
+end
+$$ language plpgsql
 ;

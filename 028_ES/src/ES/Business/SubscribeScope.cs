@@ -68,7 +68,7 @@ namespace ES.Business
             Direction = CESEnum_SyncDirection.All;
         }
 
-        internal override void ResetAfterUpdated()
+        internal override void __n280381b4c8703632d91e387f()
         {
             // After a save, the row is marked as existing so later saves update it.
             ExistsInDB = true;

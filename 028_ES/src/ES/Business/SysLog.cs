@@ -138,7 +138,7 @@ namespace ES.Business
             }
             catch (Exception exp)
             {
-                SetErr("Error in ESSysLogRepo.Add :" + exp.Message, TorrenorCommon.CESEnum_ErrType.Customed);
+                SetErr("Error in ESSysLogRepo.Add :" + exp.Message, CESEnum_ErrType.Customed);
                 return false;
             }
             finally
@@ -212,7 +212,7 @@ namespace ES.Business
             }
             catch (Exception exp)
             {
-                SetErr("Error in ESSysLogRepo.GetAll:" + exp.Message, TorrenorCommon.CESEnum_ErrType.Customed);
+                SetErr("Error in ESSysLogRepo.GetAll:" + exp.Message, CESEnum_ErrType.Customed);
                 // On failure this returns null, and the error text is kept through SetErr.
                 return null;
             }
@@ -259,7 +259,7 @@ namespace ES.Business
             }
             catch (Exception exp)
             {
-                SetErr("Error In ESSysLogRepo.ClearSysLog:" + exp.Message, TorrenorCommon.CESEnum_ErrType.Customed);
+                SetErr("Error In ESSysLogRepo.ClearSysLog:" + exp.Message, CESEnum_ErrType.Customed);
                 return false;
             }
             finally
@@ -330,7 +330,7 @@ namespace ES.Business
                     stRe.Close();
                 if (null != fs)
                     fs.Close();
-                SetErr("Error in ESSysLogRepo.SaveSysLog:" + exp.Message, TorrenorCommon.CESEnum_ErrType.Customed);
+                SetErr("Error in ESSysLogRepo.SaveSysLog:" + exp.Message, CESEnum_ErrType.Customed);
                 return false;
             }
             finally
@@ -361,7 +361,7 @@ namespace ES.Business
             }
             catch (Exception exp)
             {
-                SetErr("Error in ESSysLogRepo.GetTaskHis:" + exp.Message, TorrenorCommon.CESEnum_ErrType.Customed);
+                SetErr("Error in ESSysLogRepo.GetTaskHis:" + exp.Message, CESEnum_ErrType.Customed);
                 return null;
             }
         }

@@ -38,18 +38,18 @@ namespace ESBasic.BO{
         private string dbAppDb = "";
         private static Dictionary<int, string> _dicLoginType = new Dictionary<int, string>
         {
-            {(int)ESEnum.CESEnum_LoginType.EClient, ResourceExternal.LoadResString(55516, "客户端")},
-            {(int)ESEnum.CESEnum_LoginType.Web, ResourceExternal.LoadResString(55517, "网页")},
-            {(int)ESEnum.CESEnum_LoginType.Mobile, ResourceExternal.LoadResString(55518, "旧版移动应用")},
-            {(int)ESEnum.CESEnum_LoginType.QyWxMobile, ResourceExternal.LoadResString(55519, "企业微信")},
-            {(int)ESEnum.CESEnum_LoginType.IOSMobile, ResourceExternal.LoadResString(55520, "IOS")},
-            {(int)ESEnum.CESEnum_LoginType.AndroidMobile, ResourceExternal.LoadResString(55521, "安卓")},
-            {(int)ESEnum.CESEnum_LoginType.WXOffAccount, ResourceExternal.LoadResString(55522, "微信公众号")},
-            {(int)ESEnum.CESEnum_LoginType.DingMobile, ResourceExternal.LoadResString(55523, "钉钉应用")},
-			{(int)ESEnum.CESEnum_LoginType.WXMiniApp, ResourceExternal.LoadResString(55524, "微信小程序")},
-            {(int)ESEnum.CESEnum_LoginType.BI, ResourceExternal.LoadResString(55525, "勤哲BI")},
-			{(int)ESEnum.CESEnum_LoginType.WPSAddinCloud, "WPS Addin" },
-			{(int)ESEnum.CESEnum_LoginType.FeishuMobile, ResourceExternal.LoadResString(55528, "飞书应用")},
+            {(int)CESEnum_LoginType.EClient, ResourceExternal.LoadResString(55516, "客户端")},
+            {(int)CESEnum_LoginType.Web, ResourceExternal.LoadResString(55517, "网页")},
+            {(int)CESEnum_LoginType.Mobile, ResourceExternal.LoadResString(55518, "旧版移动应用")},
+            {(int)CESEnum_LoginType.QyWxMobile, ResourceExternal.LoadResString(55519, "企业微信")},
+            {(int)CESEnum_LoginType.IOSMobile, ResourceExternal.LoadResString(55520, "IOS")},
+            {(int)CESEnum_LoginType.AndroidMobile, ResourceExternal.LoadResString(55521, "安卓")},
+            {(int)CESEnum_LoginType.WXOffAccount, ResourceExternal.LoadResString(55522, "微信公众号")},
+            {(int)CESEnum_LoginType.DingMobile, ResourceExternal.LoadResString(55523, "钉钉应用")},
+			{(int)CESEnum_LoginType.WXMiniApp, ResourceExternal.LoadResString(55524, "微信小程序")},
+            {(int)CESEnum_LoginType.BI, ResourceExternal.LoadResString(55525, "勤哲BI")},
+			{(int)CESEnum_LoginType.WPSAddinCloud, "WPS Addin" },
+			{(int)CESEnum_LoginType.FeishuMobile, ResourceExternal.LoadResString(55528, "飞书应用")},
         };
 
 
@@ -82,9 +82,9 @@ namespace ESBasic.BO{
             AddFldInMain("ServerName", ESDataTypes.String, base.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 50);
             AddFldInMain("AuthToken", ESDataTypes.String, "", "", 0);
 
-            AddFldInMain("AppName", ESDataTypes.String, "", "", 0, false, ESEnum.CESEnum_SysId.none, true);
-            AddFldInMain("AppAlias", ESDataTypes.String, "", "", 0, false, ESEnum.CESEnum_SysId.none, true);
-            AddFldInMain("Db", ESDataTypes.String, "", "", 0, false, ESEnum.CESEnum_SysId.none, true);
+            AddFldInMain("AppName", ESDataTypes.String, "", "", 0, false, CESEnum_SysId.none, true);
+            AddFldInMain("AppAlias", ESDataTypes.String, "", "", 0, false, CESEnum_SysId.none, true);
+            AddFldInMain("Db", ESDataTypes.String, "", "", 0, false, CESEnum_SysId.none, true);
 
 
             base.AddSubTable("ES_User", "", "", "", false, Enum_SaveAction.none, Enum_RelaType.One2Many, this.dbAppDb);
@@ -179,7 +179,7 @@ namespace ESBasic.BO{
             session.AgentName = this.MainTable.GetFldValue<string>("AgentName", rowPos);
             session.LastActTime = this.MainTable.GetFldValue<DateTime>("LastActTime", rowPos);
             session.ModuName = this.MainTable.GetFldValue<string>("ModuName", rowPos);
-            session.LoginType = (ESEnum.CESEnum_LoginType)this.MainTable.GetFldValue<int>("LoginType", rowPos);
+            session.LoginType = (CESEnum_LoginType)this.MainTable.GetFldValue<int>("LoginType", rowPos);
             session.LoginTypeDesc = _dicLoginType[(int)session.LoginType];
             session.AppName = this.MainTable.GetFldValue<string>("AppName", rowPos);
             session.Db = this.MainTable.GetFldValue<string>("Db", rowPos);
@@ -199,7 +199,7 @@ namespace ESBasic.BO{
 
         #region;
 
-        public void Connect(ESBasic.CESTypeConnState st)
+        public void Connect(CESTypeConnState st)
         {
             dbAppDb = st.db;
 
@@ -251,7 +251,7 @@ namespace ESBasic.BO{
             var session = this._SetInfo(0);
             session.AuthToken = this.MainTable.GetFldValue<string>("AuthToken", 0);
             if (string.IsNullOrEmpty(session.AuthToken) || tokenHash != DBHelper.SM3(session.AuthToken)) {
-                base.m_err.SetError(-1, "ses not exists", "", ESEnum.CESEnum_ErrType.Customed);
+                base.m_err.SetError(-1, "ses not exists", "", CESEnum_ErrType.Customed);
                 return loginInfo;
             }
 
@@ -274,7 +274,7 @@ namespace ESBasic.BO{
                 return loginInfo;
             }
 
-            loginInfo.appNo = (int)ESEnum.CESEnum_AppNo.Web;
+            loginInfo.appNo = (int)CESEnum_AppNo.Web;
             loginInfo.isAdmin = u.IsAdministrator;
             loginInfo.isDeptAdmin = u.IsDeptAdmin;
             loginInfo.isProcessAdmin = u.IsProcAdmin;
@@ -362,8 +362,8 @@ namespace ESBasic.BO{
             {
                 this.MainTable.ClearValues();
                 this.MainTable.SetFldValue("SesId", sesId, sesId);
-                this.MainTable.SetFldValue("AgentId", "UserId", enFldValueState: BODefine.Enum_FldValueState.plainText, ignoreModified: true);
-                this.MainTable.SetFldValue("AgentName", "UserName", enFldValueState: BODefine.Enum_FldValueState.plainText, ignoreModified: true);
+                this.MainTable.SetFldValue("AgentId", "UserId", enFldValueState: Enum_FldValueState.plainText, ignoreModified: true);
+                this.MainTable.SetFldValue("AgentName", "UserName", enFldValueState: Enum_FldValueState.plainText, ignoreModified: true);
                 this.MainTable.SetFldValue("UserId", clientId, ignoreModified: true);
                 this.MainTable.SetFldValue("UserName", clientName, ignoreModified: true);
                 this.MainTable.SetFldValue("UserLogin", clientLogin, ignoreModified: true);
@@ -722,8 +722,8 @@ namespace ESBasic.BO{
                         t0.ClearValuesAndFilter();
                         t0.SetFilterIn("RtId", rtId);
                         t0.SetFldValue("IfCheckout", (int)ESEnum.CESEnum_YesOrNot.No);
-                        t0.SetFldValue("CheckoutBy", null, 0, false, null, BODefine.Enum_FldValueState.isNull);
-                        t0.SetFldValue("checkOutByName", "", 0, false, null, BODefine.Enum_FldValueState.isNull);
+                        t0.SetFldValue("CheckoutBy", null, 0, false, null, Enum_FldValueState.isNull);
+                        t0.SetFldValue("checkOutByName", "", 0, false, null, Enum_FldValueState.isNull);
                         t0.SetFldValue("checkOutBySesId", "");
                         if (!t0.UpdateByFilter("IfCheckout,checkOutBy,checkOutByName,checkOutBySesId"))
                         {
@@ -754,7 +754,7 @@ namespace ESBasic.BO{
                     string temp = "";
                     for (int i = 0; i < this.MainTable.RecordNum; i++)
                     {
-                        var loginType = (ESEnum.CESEnum_LoginType)this.MainTable.GetFldValue<int>("LoginType", i);
+                        var loginType = (CESEnum_LoginType)this.MainTable.GetFldValue<int>("LoginType", i);
                         temp = string.Format("{0}, {1}, {2}, {3}, {4}"
                             , this.MainTable.GetFldValue<string>("UserName", i)
                             , loginType.ToString().Substring(3)
@@ -768,18 +768,18 @@ namespace ESBasic.BO{
                 }
                 else
                 {
-                    switch ((ESEnum.CESEnum_AppNo)this.m_oConnState.loginInfo.appNo)
+                    switch ((CESEnum_AppNo)this.m_oConnState.loginInfo.appNo)
                     {
-                        case ESEnum.CESEnum_AppNo.AdminConsole:
+                        case CESEnum_AppNo.AdminConsole:
                             logId = TheBigLabel + 4;
                             break;
-                        case ESEnum.CESEnum_AppNo.ExcelClient:
+                        case CESEnum_AppNo.ExcelClient:
                             logId = TheBigLabel + 9;
                             break;
-                        case ESEnum.CESEnum_AppNo.Web:
+                        case CESEnum_AppNo.Web:
                             logId = TheBigLabel + 11;
                             break;
-                        case ESEnum.CESEnum_AppNo.MiviBex:
+                        case CESEnum_AppNo.MiviBex:
                             logId = TheBigLabel + 26;
                             break;
                     }
@@ -790,7 +790,7 @@ namespace ESBasic.BO{
                 {
                     detail += " [" + mark + "]";
                 }
-                this.LogAction(logId, detail, ESEnum.CESEnum_AppNo.ExcelClient, ESEnum.CESEnum_LogType.UserOperation, "", "", "", false, this.dbAppDb);
+                this.LogAction(logId, detail, CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "", "", "", false, this.dbAppDb);
 
                 this.CommitTrans(ref isLocalTrans);
 

@@ -10,7 +10,7 @@ namespace ESBasic.ObjectManagement
     {
         cBOClass GetOne(int classId);
 
-        cBOClasss GetAll(ESBasic.RuleConfigExp.ESClassType classType);
+        cBOClasss GetAll(ESClassType classType);
 
         bool Save(cBOClass x);
 

@@ -4,8 +4,6 @@ using System.Linq;
 using System.Reflection;
 
 using ESBasic;
-using ESBasic.Helpers; 
-using ESBasic.Db;
 using CLDBCommon;
 using ESCore;
 
@@ -283,7 +281,7 @@ namespace ESCore.DataSource
                 {
                     ThrowError(this.MainTable.ErrInfo);
                 }
-                dataSource.AcceptChanges();
+                dataSource.__n280381b4c8703632d91e387f();
                 return dataSource;
             }
             catch (Exception ex)
@@ -314,7 +312,7 @@ namespace ESCore.DataSource
                 {
                     ThrowError(this.ErrInfo);
                 }
-                dataSource.AcceptChanges();
+                dataSource.__n280381b4c8703632d91e387f();
                 return dataSource;
             }
             catch (Exception ex)

@@ -2,12 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using ESBasic.Logger;
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Security;
 
-using ESBasic.Helpers;
 
 namespace ESFramework.Core
 {
@@ -434,7 +431,7 @@ namespace ESFramework.Core
                     return false;
                 }
 
-                ESLog.ESLogItem logItem = new ESLog.ESLogItem("", "", CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
+                ESLogItem logItem = new ESLogItem("", "", CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
                 logItem.FuncName = isNew ? this.GetErrMsg(1203) : this.GetErrMsg(1205);
                 logItem.LogType = 1;
                 logItem.OpDesc = isNew ? ResourceExternal.ErrMsg(1215, x.Name) : ResourceExternal.ErrMsg(1216, x.Name);
@@ -486,7 +483,7 @@ namespace ESFramework.Core
                     sb.Append(id);
 
 
-                    ESLog.ESLogItem logItem = new ESLog.ESLogItem(this.GetErrMsg(1209), this.GetErrMsg(1217, role.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
+                    ESLogItem logItem = new ESLogItem(this.GetErrMsg(1209), this.GetErrMsg(1217, role.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
                     DBHelper.LogAction(logItem, this.m_oDba,m_oConnState);
                 }
             }
@@ -515,7 +512,7 @@ namespace ESFramework.Core
                 {
                     b = this.Delete(false, true, true);
 
-                    ESLog.ESLogItem logItem = new ESLog.ESLogItem(this.GetErrMsg(1209), this.GetErrMsg(1209), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
+                    ESLogItem logItem = new ESLogItem(this.GetErrMsg(1209), this.GetErrMsg(1209), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
                     DBHelper.LogAction(logItem, this.m_oDba, m_oConnState);   
                 }
                 else
@@ -527,7 +524,7 @@ namespace ESFramework.Core
                     ESRole r = this.GetOne(roleId);
                     if (r != null)
                     {
-                        ESLog.ESLogItem logItem = new ESLog.ESLogItem(this.GetErrMsg(1209), this.GetErrMsg(1217, r.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
+                        ESLogItem logItem = new ESLogItem(this.GetErrMsg(1209), this.GetErrMsg(1217, r.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
                         DBHelper.LogAction(logItem, this.m_oDba, m_oConnState);   
                     }
                 }

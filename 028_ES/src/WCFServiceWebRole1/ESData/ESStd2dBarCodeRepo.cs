@@ -1,4 +1,3 @@
-using Interop.CoESRuleWrapperLib;
 using System;
 using System.Linq;
 using System.Xml;

@@ -1,8 +1,6 @@
 using System.Diagnostics;
 using System.IO;
 using System.Web.SessionState;
-using ESCore3.Source;
-using CESExpression;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
 using Newtonsoft.Json.Linq;

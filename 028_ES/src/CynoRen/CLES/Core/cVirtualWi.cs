@@ -1,4 +1,3 @@
-using CynoRen.CLES.Common;
 namespace CynoRen.CLES.Core {
 public class cVirtualWi {
     public string WiId = "";

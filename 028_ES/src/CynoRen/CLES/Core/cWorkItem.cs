@@ -1,5 +1,4 @@
 using System;
-using CynoRen.CLES.Common;
 namespace CynoRen.CLES.Core {
 public class cWorkItem : BOItem, IComparable {
     public string WiId = "";
@@ -211,7 +210,7 @@ public class cWorkItem : BOItem, IComparable {
             return false;
         }
     }
-    internal override void ResetData() {
+    internal override void __n280381b4c8703632d91e387f() {
     }
     public int CompareTo(object obj) {
         try {

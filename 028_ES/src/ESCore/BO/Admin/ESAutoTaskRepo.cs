@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using CLDBCommon;
-using CLDBCommon.BO;
 using System.IO;
 
 namespace ESCore.BO.Admin
@@ -12,7 +11,7 @@ namespace ESCore.BO.Admin
     /// 子表 ES_TaskSche 位于 ESSystem 库，记录调度时间 PTime。
     /// 
     /// </summary>
-    public class ESAutoTaskRepo : CLDBCommon.BO.BOSet
+    public class ESAutoTaskRepo : BOSet
     {
         #region 构造函数
 

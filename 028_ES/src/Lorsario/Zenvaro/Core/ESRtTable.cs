@@ -533,7 +533,7 @@ namespace Lorsario.Zenvaro.Core
         /// Records the current Id, Name and DtId as the known stored values, so later comparisons
         /// such as PkChanged have a base.
         /// </summary>
-        internal override void KnownAsExisting()
+        internal override void __n280381b4c8703632d91e387f()
         {
             this.ExistsInDB = true;
             Id_0 = Id;
@@ -542,7 +542,7 @@ namespace Lorsario.Zenvaro.Core
 
             foreach (ESRtField _fld in Fields)
             {
-                _fld.KnownAsExisting();
+                _fld.__n280381b4c8703632d91e387f();
             }
         }
 

@@ -3,14 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Helpers;
 using ESBasic.ObjectManagement;
-using ES.FA.BasicDictionary.ConstInt64ES;
-using ES.FA.BasicDictionary.Helpers;
-using ES.FA.BasicDictionary.ConstInt64;
-using ES.FA.BasicDictionary.Resources;
-using ES.FA.BasicDictionary.ConstInt64Operation;
 using CLDBCommon;
 
 
@@ -322,7 +315,7 @@ namespace ES.Data.ESDesigner.ESRepo
             // inserting. baseOnly skips all configuration and sub-table reads.
             ESRtField fld = new ESRtField();
             fld.ExistsInDB = true;
-            fld.hlk.ExistsInDB = true;
+            fld.DBField.ExistsInDB = true;
             ReadBaseProps(ref fld, rowIndex);
             if (!baseOnly)
             {
@@ -350,10 +343,10 @@ namespace ES.Data.ESDesigner.ESRepo
             fld.HeadMark = MainTable.GetFldValue<int>("HeadMark", rowIndex);
             fld.Alias = MainTable.GetFldValue<string>("FldAlias", rowIndex);
             fld.BaseFldId = MainTable.GetFldValue<int>("FldId", rowIndex);
-            fld.hlk.Id_0 = fld.BaseFldId;
+            fld.DBField.Id_0 = fld.BaseFldId;
             fld.SpecialBaseType = (CESEnum_SpecialBaseType)MainTable.GetFldValue<int>("SpecialBaseType", rowIndex);
 
-            ESDBField dbFld = fld.hlk;
+            ESDBField dbFld = fld.DBField;
             dbFld.IsVirtual = MainTable.GetFldValue<int>("IsVirtual", rowIndex) == 1;
             dbFld.IsVirtual_0 = dbFld.IsVirtual;
             dbFld.DataEncrypt = MainTable.GetFldValue<int>("DataEncrypt", rowIndex) == 1;
@@ -623,7 +616,7 @@ namespace ES.Data.ESDesigner.ESRepo
         /// <summary>
         /// Created once and then re-joined by every Connect and JoinTrans overload.
         /// </summary>
-        private cx m_refExpOper = new cx();
+        private ESDataRef m_refExpOper = new ESDataRef();
 
         public ESRtFieldRepo()
         {
@@ -661,7 +654,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     return;
                 }
 
-                cx oExp = new cx();
+                ESDataRef oExp = new ESDataRef();
                 oExp.JoinTrans(this.m_oDba);
                 string curRtId = "";
                 int curRtfId = 0;
@@ -700,7 +693,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     // The links of the current field are compiled into one expression. References
                     // are then replaced under this RtfId.
                     opCondSpec = fldLinks.clq(this.m_oConnState, curRtId, curRtfId, ref relaTables, RtId, UserName);
-                    if (!oExp.cew(Enum_DataRef_RefType.eRefInOpCond, curRtfId.ToString(), relaTables.RelaRtts, relaTables.RelaRtfs, relaTables.RelaDataTables, relaTables.RelaDataFields, ""))
+                    if (!oExp.SetDataRef(Enum_DataRef_RefType.eRefInOpCond, curRtfId.ToString(), relaTables.RelaRtts, relaTables.RelaRtfs, relaTables.RelaDataTables, relaTables.RelaDataFields, ""))
                     {
                         this.ThrowError(oExp.ErrInfo);
                     }
@@ -758,7 +751,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     return;
                 }
 
-                cx oExp = new cx();
+                ESDataRef oExp = new ESDataRef();
                 oExp.JoinTrans(this.m_oDba);
                 string curRtId = "";
                 int curRtfId = 0;
@@ -818,7 +811,7 @@ namespace ES.Data.ESDesigner.ESRepo
                         {
                             this.ThrowError(ruleQry.ErrInfo);
                         }
-                        if (!oExp.cew(Enum_DataRef_RefType.eRefInOpCond, curRtfId.ToString(), ruleQry.Rela.RelaRtts, ruleQry.Rela.RelaRtfs, ruleQry.Rela.RelaDataTables, ruleQry.Rela.RelaDataFields, ""))
+                        if (!oExp.SetDataRef(Enum_DataRef_RefType.eRefInOpCond, curRtfId.ToString(), ruleQry.Rela.RelaRtts, ruleQry.Rela.RelaRtfs, ruleQry.Rela.RelaDataTables, ruleQry.Rela.RelaDataFields, ""))
                         {
                             this.ThrowError(oExp.ErrInfo);
                         }
@@ -914,7 +907,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     lst.dne(this.m_oConnState, rtId, foundStd.StdFilter);
                     foundStd.StdFilterSpec = lst.ExpSpec;
                     foundStd.ListGrpSpec = lst.GrpSpec;
-                    if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInStdFilter, lst.Id.ToString(), lst.hmf.RelaRtts, lst.hmf.RelaRtfs,
+                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, lst.Id.ToString(), lst.hmf.RelaRtts, lst.hmf.RelaRtfs,
                         lst.hmf.RelaDataTables, lst.hmf.RelaDataFields, rtfId.ToString()))
                     {
                         this.ThrowError(this.m_refExpOper.ErrInfo);
@@ -941,7 +934,7 @@ namespace ES.Data.ESDesigner.ESRepo
 
                     tr.dok(this.m_oConnState, rtId, foundStd.StdFilter);
                     foundStd.StdFilterSpec = tr.ExpSpec;
-                    if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInStdFilter, tr.Id.ToString(), tr.hmg.RelaRtts, tr.hmg.RelaRtfs,
+                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tr.Id.ToString(), tr.hmg.RelaRtts, tr.hmg.RelaRtfs,
                         tr.hmg.RelaDataTables, tr.hmg.RelaDataFields, rtfId.ToString()))
                     {
                         this.ThrowError(this.m_refExpOper.ErrInfo);
@@ -982,7 +975,7 @@ namespace ES.Data.ESDesigner.ESRepo
             {
                 this.ThrowError(oRql.ErrInfo);
             }
-            if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInOpCond, rtfId.ToString(), oRql.Rela.RelaRtts, oRql.Rela.RelaRtfs, oRql.Rela.RelaDataTables, oRql.Rela.RelaDataFields, ""))
+            if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInOpCond, rtfId.ToString(), oRql.Rela.RelaRtts, oRql.Rela.RelaRtfs, oRql.Rela.RelaDataTables, oRql.Rela.RelaDataFields, ""))
             {
                 this.ThrowError(m_refExpOper.ErrInfo);
             }
@@ -1059,10 +1052,10 @@ namespace ES.Data.ESDesigner.ESRepo
                 // ItemById relies on the RttId filter above, so every loaded row belongs to one of
                 // nTables.
                 findTable = nTables.ItemById(findFld.RttId);
-                // For numeric fields in tables whose hlo is positive, an InnerType containing
+                // For numeric fields in tables whose DsId is positive, an InnerType containing
                 // decimal, numeric or float gets L 38 and D 6, but only when both L and D are
                 // zero. This method writes nothing back to the database.
-                if (findTable.hlo > 0 && findFld.BaseType == CESEnum_BaseType.esBaseTypeNum &&
+                if (findTable.DsId > 0 && findFld.BaseType == CESEnum_BaseType.esBaseTypeNum &&
                     findFld.L == 0 && findFld.D == 0)
                 {
                     string innerType = findFld.InnerType.ToLower();
@@ -1230,7 +1223,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 if (!baseNoChg) //不用处理FldBase
                 {
                     ESDBFieldRepo oDbFldOper = new ESDBFieldRepo();
-                    ESDBField dbFld = x.hlk;
+                    ESDBField dbFld = x.DBField;
                     // The base field is saved before the ES_Rtfs row, on the same accessor. It is
                     // skipped when baseNoChg is set.
                     if (!oDbFldOper.Save(ref dbFld, this.m_oDba.DBMSType, tableCreated, this.m_oDba))
@@ -1284,7 +1277,7 @@ namespace ES.Data.ESDesigner.ESRepo
             this.MainTable.SetFldValue("RtfId", x.Id, x.Id_0, rowIndex);
             this.MainTable.SetFldValue("RtId", x.RtId, rowIndex, false); //增加RtId赋值，否则保存到服务器的时候RtId为空
             this.MainTable.SetFldValue("SheetId", x.SheetId, rowIndex, false);
-            this.MainTable.SetFldValue("FldId", x.BaseFldId, x.hlk.Id_0, rowIndex);
+            this.MainTable.SetFldValue("FldId", x.BaseFldId, x.DBField.Id_0, rowIndex);
             this.MainTable.SetFldValue("RttId", x.RttId, rowIndex, false);
 
             //cfg
@@ -1591,12 +1584,12 @@ namespace ES.Data.ESDesigner.ESRepo
                 // With an empty FldStdList, no references are cleared.
                 for (int i = 0; i < f.FldStdList.Count; i++)
                 {
-                    if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInStdFilter, f.FldStdList.Item(i).StdId.ToString(), "", "", "", "", f.Id.ToString()))
+                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, f.FldStdList.Item(i).StdId.ToString(), "", "", "", "", f.Id.ToString()))
                     {
                         this.ThrowError(this.m_refExpOper.ErrInfo);
                     }
 
-                    if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInOpCond, f.Id.ToString()))
+                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInOpCond, f.Id.ToString()))
                     {
                         this.ThrowError(this.m_refExpOper.ErrInfo);
                     }
@@ -1703,7 +1696,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 subRtLink.SetFilter("RtfId", f.Id);
                 subRtLink.Delete(true);
 
-                if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInOpCondRtLink, f.Id.ToString()))
+                if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, f.Id.ToString()))
                 {
                     this.ThrowError(this.m_refExpOper.ErrInfo);
                 }
@@ -1740,7 +1733,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 // field and table on the left side of each LinkPara.
                 x.OpCondSpecLinkRt = x.FldLinks.clq(this.m_oConnState, x.RtId, x.Id, ref relation, "", "");
 
-                if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), relation.RelaRtts, relation.RelaRtfs, relation.RelaDataTables, relation.RelaDataFields, ""))
+                if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), relation.RelaRtts, relation.RelaRtfs, relation.RelaDataTables, relation.RelaDataFields, ""))
                 {
                     this.ThrowError(this.m_refExpOper.ErrInfo);
                 }
@@ -1761,7 +1754,7 @@ namespace ES.Data.ESDesigner.ESRepo
                         // field 1234 and its RttId are registered.
                         Pubfunc.f_appItemToList(this.GetOne(int.Parse(FldName)).RttId.ToString(), ref rttIds);
                     }
-                    if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInRtLink, x.Id.ToString(), rttIds, rtfIds, "", "", ""))
+                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInRtLink, x.Id.ToString(), rttIds, rtfIds, "", "", ""))
                     {
                         this.ThrowError(this.m_refExpOper.ErrInfo);
                     }
@@ -2788,7 +2781,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 }
 
                 //检查字段是否正被引用
-                cx oExp = new cx();
+                ESDataRef oExp = new ESDataRef();
                 oExp.JoinTrans(this.m_oDba);
                 // The reference check runs before the transaction starts. A field still referenced
                 // aborts the call with nothing deleted.
@@ -3207,7 +3200,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     this.ThrowError(this.MainTable.ErrInfo);
                 }
                 //移除相应关联表达式
-                if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInNotNullCond, Fld.Id.ToString()))
+                if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInNotNullCond, Fld.Id.ToString()))
                 {
                     this.ThrowError(this.m_refExpOper.ErrInfo);
                 }
@@ -3248,7 +3241,7 @@ namespace ES.Data.ESDesigner.ESRepo
             {
                 this.ThrowError(oRql.ErrInfo);
             }
-            if (!this.m_refExpOper.cew(Enum_DataRef_RefType.eRefInNotNullCond, Fld.Id.ToString(),
+            if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInNotNullCond, Fld.Id.ToString(),
                 oRql.Rela.RelaRtts, oRql.Rela.RelaRtfs, oRql.Rela.RelaDataTables, oRql.Rela.RelaDataFields, ""))
             {
                 this.ThrowError(this.m_refExpOper.ErrInfo);
@@ -3406,7 +3399,7 @@ namespace ES.Data.ESDesigner.ESRepo
                             
                             ESDBFieldRepo oDbFldOper = new ESDBFieldRepo();
                             oDbFldOper.JoinTrans(this);
-                            ESDBField dbFld = f.hlk;
+                            ESDBField dbFld = f.DBField;
                             oDbFldOper.chb(dbFld, "DataEncrypt,DataDecrypt");
                             
                             this.CommitTrans(ref transStarted);

@@ -2,33 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Data.Common;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.Security;
-using ESBasic.Loggers;
 using ESBasic.ObjectManagement;
-using ESBasic.Owner;
-using ESBasic.CloudSystem;
 
-using CLDBOpr;
-using FreeDramaEngine;
-using FormsDesigner;
-using MobileApp;
-using SysDocPro;
-using ESNetAsyn;
-using ESBarcode;
 
-using WfDesigner;
-using ESPlus.Application.Language.Client;
-using ESPlus.Rtp;
-using ESPlus.DataBase;
-using ESPlus.Application.CaseHistory.Server;
-using ESPlus.Localication;
-using ESPlus.Security.EPermission.Client;
-using ESPlus.FileSystem;
-using NFnound.Module;
 
-namespace ESPlus.Application.Basic.Server
-{
     /// <summary>
     /// 流程实例的仓储类，所有的服务端的流程实例必须由这个类维护。
     /// </summary>
@@ -111,4 +88,4 @@ namespace ESPlus.Application.Basic.Server
         /// </summary>
         internal List<cWorkItem> workItemCache = new List<cWorkItem>();
     }
-}
+

@@ -4,36 +4,13 @@ using CLDBCommon;
 using System.IO;
 using System.Web;
 using ESBasic;
-using ESBasic.Helpers;
-using ESPlus.Rule;
-using ESPlus.DataBase;
-using ESPlus.FileStore;
-using ESPlus.Security.Permission;
-using ESPlus.Security.Permission.CustomACL;
-using ESPlus.Security.Permission.CustomACL.Web;
-using CLDBHelper;
-using ESPlus.Application.CaseData;
-using ESPlus.Application.Basic;
-using ESMServer;
-using ESPlus.Application.ES.Tools;
-using ESPlus.Application.ES.AppRunning;
-using ESPlus.Application.Basic.AppRuning;
-using ESPlus.Encrypt;
-using ESPlus.Application.ES.TableDef;
-using ESPlus.Security.Permission.Author;
-using ESPlus.Application.ES.Serialization;
-using ESPlus.Application.ES;
-using ESPlus.Application.Document;
-using ESPlus.Application.ES.Communication;
 
-namespace ESPlus.Application.ES.EntMng
-{
     public partial class cESM : BaseDBOperator
     {
         public bool SaveTabFld(ref ESRtTables ts, ref ESRtField f)
         {
-            bool pkChanged = f.hlk.hlg;
-            bool idxChanged = f.hlk.hlh;
+            bool pkChanged = f.DBField.hlg;
+            bool idxChanged = f.DBField.hlh;
             ESDBIndexRepo oIdxRepo = new ESDBIndexRepo();
             ESDBIndexs idxs = new ESDBIndexs();
 
@@ -66,7 +43,7 @@ namespace ESPlus.Application.ES.EntMng
 
                 if (pkChanged)
                 {
-                    if (f.IsPk || f.hlk.IsPk_0)
+                    if (f.IsPk || f.DBField.IsPk_0)
                     {
                         DBHelper.DropPk(m_oDba, f.DtName);
                     }
@@ -162,7 +139,7 @@ namespace ESPlus.Application.ES.EntMng
                     if (f.IsVirtual && f.IsVirtual != f.IsVirtual_0)
                     {
                         //改为虚拟字段之前检查是否被引用
-                        cx oRefRepo = new cx();
+                        ESDataRef oRefRepo = new ESDataRef();
                         oRefRepo.JoinTrans(m_oDba);
 
                         Dictionary<Enum_DataRef_RefType, List<string>> refs = new Dictionary<Enum_DataRef_RefType, List<string>>();
@@ -234,7 +211,7 @@ namespace ESPlus.Application.ES.EntMng
                         }
                     }
 
-                    if (f.hlk.hlh)
+                    if (f.DBField.hlh)
                     {
                         Pubfunc.f_appItemToList(f.BaseFldId.ToString(), ref idxFldIds, ",", false);
                     }
@@ -445,7 +422,7 @@ namespace ESPlus.Application.ES.EntMng
                 return false;
             }
 
-            oRepo.Connect(zl);
+            oRepo.Connect(localDba);
             if (!oRepo.bde(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
@@ -543,7 +520,7 @@ namespace ESPlus.Application.ES.EntMng
                 cTmpRepo oTmpRepo = new cTmpRepo();
                 oTmpRepo.Connect(m_oConnState);
 
-                oTmpRepo.bdv(yn, rtId, ref downloadPath, ref fileName, ref msg, xlFileFormat, false);
+                oTmpRepo.PrepareLocalTemplate(yn, rtId, ref downloadPath, ref fileName, ref msg, xlFileFormat, false);
 
                 if (m_oConnState.loginInfo.appNo == 2 && m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
@@ -555,7 +532,7 @@ namespace ESPlus.Application.ES.EntMng
 
 
                 cWorkflowRepo ofRepo = new cWorkflowRepo();
-                ofRepo.Connect(zl);
+                ofRepo.Connect(localDba);
 
                 if (ofRepo.HasWorkflow(rtId, true))
                 {
@@ -573,18 +550,18 @@ namespace ESPlus.Application.ES.EntMng
 
                 //为每个表写入新案件的记录
                 ESRtTableRepo oTabRepo = new ESRtTableRepo();
-                ESRtTables tabs = oTabRepo.GetAll_Local(rtId, zl, CESEnum_TabStyle.simple, false, false, false);
+                ESRtTables tabs = oTabRepo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.simple, false, false, false);
 
                 BOTable tb = null;
 
                 foreach (ESRtTable t in tabs)
                 {
-                    tb = t.crg();
+                    tb = t.GetBOTable();
 
                     tb.SetFldValue("kk", kk, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
                     tb.SetFldValue("rn", 1, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
 
-                    tb.Connect(zl);
+                    tb.Connect(localDba);
 
                     if (!tb.Add2DB(-1, "kk,rn", true, -1, false, true))
                     {
@@ -812,7 +789,7 @@ namespace ESPlus.Application.ES.EntMng
         private string GetFldsHasAuth(int wftId)
         {
             BOTable oBo = yn.dhr("", true);
-            oBo.Connect(zl);
+            oBo.Connect(localDba);
             oBo.SetFilter("TId", wftId);
             oBo.SetFilter("Editable", 1);
             if (!oBo.GetList(false, "RtfId"))
@@ -885,7 +862,7 @@ namespace ESPlus.Application.ES.EntMng
             }
 
             BOTable oBo = yn.dhr("", true);
-            oBo.Connect(zl);
+            oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             if (fldsHasAuth != "*")
             {
@@ -940,7 +917,7 @@ namespace ESPlus.Application.ES.EntMng
             }
 
             BOTable oBo = yn.dhr("", true);
-            oBo.Connect(zl);
+            oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             if (fldsHasAuth != "*")
             {
@@ -1000,7 +977,7 @@ namespace ESPlus.Application.ES.EntMng
         private void SaveLockAndHiddenInf()
         {
             BOTable oBo = yn.dhr("", true);
-            oBo.Connect(zl);
+            oBo.Connect(localDba);
             oBo.SetFilter("RtId", ym.afi);
             if (!oBo.GetOne("IndexSpec"))
             {
@@ -1012,7 +989,7 @@ namespace ESPlus.Application.ES.EntMng
             }
 
             oBo = yn.dhr("", true);
-            oBo.JoinTrans(zl);
+            oBo.JoinTrans(localDba);
             oBo.SetFilter("RtId", ym.afi);
             oBo.SetFilter("TId", ym.afo);
             if (!oBo.Delete(true))
@@ -1070,7 +1047,7 @@ namespace ESPlus.Application.ES.EntMng
         private string GetLockedFlds(string rtId, string fldsHasAuth)
         {
             BOTable oBo = yn.dhr("", true);
-            oBo.Connect(zl);
+            oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilter("Locked", 1);
             if (!oBo.GetList(false, "RtfId"))
@@ -1222,4 +1199,4 @@ namespace ESPlus.Application.ES.EntMng
         #endregion
 
     }
-}
+

@@ -1,9 +1,6 @@
 using System;
 using ClESRule;
-using ClDelegate;
-using BOSet;
 using CLDBCommon;
-using HSOrgBase;
 using NPOI.SS.UserModel;
 using System.Collections.Concurrent;
 

@@ -2,9 +2,7 @@
 
 using System;
 using System.Collections.Generic;
-using CLCommon;
 using CLDBCommon;
-using eaDba = me.es.db.ESSyncBase;
 
 #endregion
 
@@ -718,7 +716,7 @@ namespace me.es.server.RuleReader2
                 bool ret = CommitTrans(ref bok);
                 // OnSaved is called only when the commit succeeds.
                 if (ret)
-                    x.OnSaved();
+                    x.__n280381b4c8703632d91e387f();
 
                 return ret;
             }
@@ -932,7 +930,7 @@ namespace me.es.server.RuleReader2
 
                 bool ret = CommitTrans(ref bok);
                 if (ret)
-                    x.OnSaved();
+                    x.__n280381b4c8703632d91e387f();
 
                 return ret;
             }

@@ -1,0 +1,29 @@
+namespace ESCore3
+{
+    /// <summary>
+    /// A template category (table ES_TmpClass), read and written by ESTmpClassRepo. SuperId_0 and
+    /// ClassName_0 keep the values last read from or saved to the database.
+    /// </summary>
+    public class ESTmpClass : cBOClass
+    {
+        internal int SuperId_0;
+        internal string ClassName_0;
+        public string OrdPath;
+        public string FullName;
+        public int OtherCanUpd;
+
+        internal override void __n280381b4c8703632d91e387f()
+        {
+            base.__n280381b4c8703632d91e387f();
+            SuperId_0 = SuperId;
+            ClassName_0 = ClassName;
+        }
+    }
+
+    /// <summary>
+    /// A list of template categories.
+    /// </summary>
+    public class ESTmpClasss : BOList<ESTmpClass>
+    {
+    }
+}
