@@ -113,7 +113,7 @@ namespace CASDBWrapperLib
         }
         #endregion
 
-        private ClsDDRelas m_oDDRelas = new ClsDDRelas();
+        private ESDataRef m_oDDRelas = new ESDataRef();
 
         public ESDBViewRepo() : base()
         {
@@ -253,7 +253,7 @@ namespace CASDBWrapperLib
                     return false;
                 }
 
-                if (!m_oDDRelas.chkRela4RefObj(Enum_DataRef_RefType.eRefInView, (x.Id).ToString(), ruleReturn.RelaRtts, ruleReturn.RelaRtfs, ruleReturn.RelaDataTables, ruleReturn.RelaDataFields))
+                if (!m_oDDRelas.SetDataRef(Enum_DataRef_RefType.eRefInView, (x.Id).ToString(), ruleReturn.RelaRtts, ruleReturn.RelaRtfs, ruleReturn.RelaDataTables, ruleReturn.RelaDataFields))
                 {
                     SetErr(m_oDDRelas.ErrInfo);
                     return false;
@@ -383,7 +383,7 @@ namespace CASDBWrapperLib
                 {
                     return false;
                 }
-                if (!m_oDDRelas.chkRela4RefObj(Enum_DataRef_RefType.eRefInView, (id).ToString(), "", "", "", ""))
+                if (!m_oDDRelas.SetDataRef(Enum_DataRef_RefType.eRefInView, (id).ToString(), "", "", "", ""))
                 {
                     SetErr(m_oDDRelas.ErrInfo);
                     return false;

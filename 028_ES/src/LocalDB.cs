@@ -1,0 +1,251 @@
+using CLDBCommon;
+
+/// <summary>
+/// The local database (SQLite, one file per local key) that cESM, cRuleAgent, cTmpRepo and cProcInstRepo
+/// work on: the definition of the templates in use, copied from the application database by RtId and
+/// kept per template version, and the work tables of the open case (case_dd, case_dd_rf, case_pic …).
+/// </summary>
+public class LocalDB : BaseDBOperator
+{
+    /// <summary>The template definitions the local repositories read (ESRtTableRepo.GetAll_Local, ESRtFieldRepo …).</summary>
+    static readonly string[] TemplateTables = { "ES_Rtts", "ES_v_Rtts", "ES_Rtfs", "ES_v_Rtfs", "ES_RtfLink", "ES_v_RtfLink",
+        "ES_RTF_STD", "ES_v_RtfStd", "ES_v_RtfMatchOnSameFld", "ES_WorkFlow", "ES_WfTask", "ES_AttchFld", "ES_RuleQry",
+        "ES_RuleWebApiReader", "ES_DataTable" };
+    /// <summary>The work tables of a case, emptied before the next case's data is written.</summary>
+    static readonly string[] CaseTables = { "case_dd", "case_dd_rf", "case_dd_v", "case_pic", "case_link", "case_formcontrol" };
+
+    IDBAccessor m_oLocal;
+    /// <summary>RtId → the template version (ES_Tmp.Ver) whose definition stands in the local database.</summary>
+    readonly Dictionary<string, int> m_dCached = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
+
+    public LocalDB() { }
+
+    /// <summary>The local accessor.</summary>
+    public IDBAccessor Dba { get { return m_oLocal; } }
+
+    /// <summary>The local key, from which DBHelper.CreateDba2Local reaches the same file.</summary>
+    public string hlz { get { return m_sLocalDbKey; } }
+
+    /// <summary>Attaches the local database of key to the connection st.</summary>
+    public void dgt(CESTypeConnState st, string key)
+    {
+        Connect(st, "", key);
+        m_oLocal = DBHelper.CreateDba2Local(key, "");
+    }
+
+    /// <summary>Opens the local database of key (OpenLocalDB).</summary>
+    public void dgu(CESTypeConnState st, string key)
+    {
+        dgt(st, key);
+    }
+
+    /// <summary>Empties the case work tables, so that SQL across tables reads only the data written next.</summary>
+    public void dgs()
+    {
+        foreach (string t in CaseTables)
+        {
+            if (DBHelper.CheckTableExists(m_oLocal, t))
+            {
+                string sql = "delete from " + t;
+                m_oLocal.ExecSql(ref sql);
+            }
+        }
+    }
+
+    /// <summary>Whether the definition of template rtId stands in the local database.</summary>
+    public bool dgv(string rtId)
+    {
+        return m_dCached.ContainsKey(rtId);
+    }
+
+    /// <summary>
+    /// Compares the cached version of template rtId with the application database's: recache is set when
+    /// the template is not cached, its version changed, or force; ver gets the current version.
+    /// </summary>
+    public void dhk(string rtId, ref bool recache, ref int ver, bool force)
+    {
+        ver = TmpVer(rtId);
+        int cached;
+        recache = force || !m_dCached.TryGetValue(rtId, out cached) || cached != ver;
+    }
+
+    /// <summary>Copies the definition of template rtId when recache or not cached yet, and keeps version ver (-1: the current one).</summary>
+    public void dhl(string rtId, int ver, bool recache)
+    {
+        if (!recache && dgv(rtId)) return;
+        if (ver == -1) ver = TmpVer(rtId);
+        CopyTemplates(rtId);
+        m_dCached[rtId] = ver;
+    }
+
+    /// <summary>Makes sure template rtId is cached; loaded tells whether it was copied now. False on an error.</summary>
+    public bool dhh(string rtId, ref bool loaded)
+    {
+        return dhg(rtId, ref loaded);
+    }
+
+    /// <summary>Caches the templates rtIds (comma separated) that are not cached yet; loaded tells whether any was copied now.</summary>
+    public bool dhg(string rtIds, ref bool loaded)
+    {
+        ClearErr();
+        try
+        {
+            loaded = false;
+            foreach (string rtId in (rtIds ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+            {
+                if (dgv(rtId)) continue;
+                dhl(rtId, -1, true);
+                loaded = true;
+            }
+            return true;
+        }
+        catch (Exception ex)
+        {
+            SetErr("Error in LocalDB.PrepareTemplate: " + ex.Message, CESEnum_ErrType.Customed);
+            return false;
+        }
+    }
+
+    /// <summary>A local table: name with the columns that stand in the local database, its values and filters cleared when clear.</summary>
+    public BOTable dhr(string name, bool clear)
+    {
+        BOTable t = GetLocalTable(name);
+        if (clear) t.ClearValuesAndFilter();
+        return t;
+    }
+
+    /// <summary>The local table name, its fields read from the local database.</summary>
+    public BOTable GetLocalTable(string name)
+    {
+        BOTable t = new BOTable();
+        t.Connect(m_oLocal);
+        t.SetTableName(name);
+        if (!string.IsNullOrEmpty(name) && DBHelper.CheckTableExists(m_oLocal, name))
+        {
+            IESRecordset rs = m_oLocal.ExecQuery("select * from " + name + " where 1=0");
+            if (rs != null) AddFields(t, rs);
+        }
+        return t;
+    }
+
+    /// <summary>A local table tableName with the fields of rs, not created yet.</summary>
+    public BOTable dhd(string tableName, IESRecordset rs)
+    {
+        BOTable t = new BOTable();
+        t.Connect(m_oLocal);
+        t.SetTableName(tableName);
+        AddFields(t, rs);
+        return t;
+    }
+
+    /// <summary>Writes the case row kk of the local table name: the rows of rs, or one empty row when rs is null.</summary>
+    public void dhq(string name, string kk, IESRecordset rs)
+    {
+        if (!DBHelper.CheckTableExists(m_oLocal, name))
+        {
+            string create = "create table " + name + " (kk varchar(50))";
+            m_oLocal.ExecSql(ref create);
+        }
+        cESParams where = new cESParams();
+        where.SetText(0, "kk", kk);
+        m_oLocal.DeleteTable(name, where);
+        if (rs != null)
+        {
+            m_oLocal.SaveIntoLocalDB(rs, name, kk, "");
+            return;
+        }
+        cESParams row = new cESParams();
+        row.SetText(0, "kk", kk);
+        m_oLocal.InsertTable(name, row);
+    }
+
+    /// <summary>Inserts every row of rs into the existing table tableName of dba.</summary>
+    public static void RsToLocalDB(IESRecordset rs, string tableName, IDBAccessor dba)
+    {
+        for (rs.MoveFirst(); !rs.eof; rs.MoveNext())
+        {
+            cESParams row = new cESParams();
+            for (int i = 0; i < rs.fieldCount; i++)
+            {
+                object v = rs.get_fields(i);
+                DBHelper.SetColObject(ref row, rs.get_fieldName(i), v, rs.get_fieldType(i), v == null || v is DBNull);
+            }
+            if (!dba.InsertTable(tableName, row))
+                throw new ESProgException(dba.errDescription);
+        }
+        rs.MoveFirst();
+    }
+
+    /// <summary>Copies the local database into the file fileName.</summary>
+    public void CopyDBToFile(string fileName)
+    {
+        if (File.Exists(fileName)) File.Delete(fileName);
+        string sql = "vacuum into '" + fileName.Replace("'", "''") + "'";
+        if (!m_oLocal.ExecSql(ref sql, null, null, true))
+            throw new ESProgException(m_oLocal.errDescription);
+    }
+
+    /// <summary>Closes the local connection; the cached definitions stay in the file.</summary>
+    public void Close()
+    {
+        if (m_oLocal != null) m_oLocal.CloseConn();
+    }
+
+    /// <summary>Closes the local database and forgets what it cached.</summary>
+    public void CloseLocalDB()
+    {
+        Close();
+        m_dCached.Clear();
+    }
+
+    int TmpVer(string rtId)
+    {
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        IESRecordset rs = m_oDba.SelectTable("ES_Tmp", "Ver", where);
+        if (rs == null) throw new ESProgException(m_oDba.errDescription);
+        return rs.eof ? 0 : Convert.ToInt32(rs.get_fields(0, 0) is DBNull ? 0 : rs.get_fields(0, 0));
+    }
+
+    /// <summary>Replaces the rows of template rtId in each local copy of TemplateTables by the application database's.</summary>
+    void CopyTemplates(string rtId)
+    {
+        foreach (string t in TemplateTables)
+        {
+            IESRecordset cols = m_oDba.ExecQuery("select * from " + t + " where 1=0");
+            if (cols == null) throw new ESProgException(m_oDba.errDescription);
+            bool byRt = false;
+            for (int i = 0; i < cols.fieldCount; i++) byRt |= string.Equals(cols.get_fieldName(i), "RtId", StringComparison.OrdinalIgnoreCase);
+            cESParams where = null;
+            if (byRt)
+            {
+                where = new cESParams();
+                where.SetText(0, "RtId", rtId);
+            }
+            IESRecordset rs = m_oDba.SelectTable(t, "*", where);
+            if (rs == null) throw new ESProgException(m_oDba.errDescription);
+            if (!DBHelper.CheckTableExists(m_oLocal, t))
+            {
+                BOTable tab = dhd(t, rs);
+                if (!tab.Create(true, -1)) throw new ESProgException(tab.ErrDescription);
+            }
+            else if (byRt)
+            {
+                m_oLocal.DeleteTable(t, where);
+            }
+            else
+            {
+                m_oLocal.DeleteTable(t);
+            }
+            RsToLocalDB(rs, t, m_oLocal);
+        }
+    }
+
+    static void AddFields(BOTable t, IESRecordset rs)
+    {
+        for (int i = 0; i < rs.fieldCount; i++)
+        {
+            t.AddField(rs.get_fieldName(i), rs.get_fieldType(i));
+        }
+    }
+}
