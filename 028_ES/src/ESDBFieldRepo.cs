@@ -36,9 +36,9 @@ public class ESDBFieldRepo : BOSet
         AddFldInMain("UpdTime", ESDataTypes.DbDateTime, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
         AddFldInMain("DataFormat", ESDataTypes.DbNVarChar, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), strLen: 4000);
         //临时使用的字段，不映射到数据存储中
-        AddFldInMain("FldRealName", ESDataTypes.DbNVarChar, sNoSave: true);
-        AddFldInMain("IsPk", ESDataTypes.DbInt, sNoSave: true);
-        AddFldInMain("DtName", ESDataTypes.DbNVarChar, sNoSave: true);
+        AddFldInMain("FldRealName", ESDataTypes.DbNVarChar, isReadonly: true);
+        AddFldInMain("IsPk", ESDataTypes.DbInt, isReadonly: true);
+        AddFldInMain("DtName", ESDataTypes.DbNVarChar, isReadonly: true);
 
 	    // A field name must be unique within its dataset.
 	    MainTable.AddAk("DtId,FldName");
@@ -62,13 +62,13 @@ public class ESDBFieldRepo : BOSet
 		#endregion
 		#region ES_RuleRel_DtFld 1-n 
 	    AddSubTable("ES_RuleRel_DtFld", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_RuleRel_DtFld", "RuleId", ESDataTypes.DbNVarChar, strLen: 20, bIsPk: true);
+	    AddFldInSub("ES_RuleRel_DtFld", "RuleId", ESDataTypes.DbNVarChar, strLen: 20, isPk: true);
 	    AddFldInSub("ES_RuleRel_DtFld", "FldId", ESDataTypes.DbInt, isPk: true);
 	    AddFk("ES_RuleRel_DtFld", "FldId", "FldId", Enum_DelAction.restrict, Enum_DelAction.none);
 		#endregion
 		#region ES_URuleFill 1-n 
 	    AddSubTable("ES_URuleFill", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many);
-	    AddFldInSub("ES_URuleFill", "RuleId", ESDataTypes.DbNVarChar, strLen: 20, bIsPk: true);
+	    AddFldInSub("ES_URuleFill", "RuleId", ESDataTypes.DbNVarChar, strLen: 20, isPk: true);
 	    AddFldInSub("ES_URuleFill", "FldIdDest", ESDataTypes.DbInt, isPk: true);
 	    AddFk("ES_URuleFill", "FldId", "FldIdDest", Enum_DelAction.restrict, Enum_DelAction.none);
 		#endregion
@@ -122,24 +122,24 @@ public class ESDBFieldRepo : BOSet
         // The original id is passed along with the current one, so an update can find the row even
         // if the key changes.
         MainTable.SetFldValue("FldId", plain.Id, plain.Id_0, iRow);
-        MainTable.SetFldValue("DataType", plain.DataType, iRow, bFormatValue: true);
+        MainTable.SetFldValue("DataType", plain.DataType, iRow, checkValueType: true);
         MainTable.SetFldValue("DtId", plain.DtId, plain.DtId, iRow);
         MainTable.SetFldValue("FldName", plain.Name, plain.Name_0, iRow);
-        MainTable.SetFldValue("FldNo", plain.No, iRow, bFormatValue: true);
-        MainTable.SetFldValue("BaseType", plain.BaseType, iRow, bFormatValue: true);
-        MainTable.SetFldValue("InnerType", plain.InnerType, iRow, bFormatValue: true);
-        MainTable.SetFldValue("IsIdentity", plain.IsIdentity?1:0, iRow, bFormatValue: true);
-        MainTable.SetFldValue("NotNull", plain.NotNull?1:0, iRow, bFormatValue: true);
-        MainTable.SetFldValue("RealName", SqlHelper.AddSquareBrackets(plain.RealName, dBMSType), iRow, bFormatValue: true);
+        MainTable.SetFldValue("FldNo", plain.No, iRow, checkValueType: true);
+        MainTable.SetFldValue("BaseType", plain.BaseType, iRow, checkValueType: true);
+        MainTable.SetFldValue("InnerType", plain.InnerType, iRow, checkValueType: true);
+        MainTable.SetFldValue("IsIdentity", plain.IsIdentity?1:0, iRow, checkValueType: true);
+        MainTable.SetFldValue("NotNull", plain.NotNull?1:0, iRow, checkValueType: true);
+        MainTable.SetFldValue("RealName", SqlHelper.AddSquareBrackets(plain.RealName, dBMSType), iRow, checkValueType: true);
         plain.RealName = SqlHelper.AddSquareBrackets(plain.RealName, dBMSType);
-        MainTable.SetFldValue("IfPk", plain.IsPk ? 1 : 0, iRow, bFormatValue: true);
-        MainTable.SetFldValue("PicType", plain.PicType, iRow, bFormatValue: true);
-        MainTable.SetFldValue("L", plain.L, iRow, bFormatValue: true);
-        MainTable.SetFldValue("Expr", plain.Expr, iRow, bFormatValue: true);
+        MainTable.SetFldValue("IfPk", plain.IsPk ? 1 : 0, iRow, checkValueType: true);
+        MainTable.SetFldValue("PicType", plain.PicType, iRow, checkValueType: true);
+        MainTable.SetFldValue("L", plain.L, iRow, checkValueType: true);
+        MainTable.SetFldValue("Expr", plain.Expr, iRow, checkValueType: true);
         MainTable.SetFldValue("IsVirtual", plain.IsVirtual?1:0, plain.IsVirtual_0 ? 1 : 0, iRow);
-        MainTable.SetFldValue("DataEncrypt", plain.DataEncrypt?1:0, iRow, bFormatValue: true);
-        MainTable.SetFldValue("DataDecrypt", plain.DataDecrypt?1:0, iRow, bFormatValue: true);
-        MainTable.SetFldValue("DataFormat", plain.DataFormat, iRow, bFormatValue: true);
+        MainTable.SetFldValue("DataEncrypt", plain.DataEncrypt?1:0, iRow, checkValueType: true);
+        MainTable.SetFldValue("DataDecrypt", plain.DataDecrypt?1:0, iRow, checkValueType: true);
+        MainTable.SetFldValue("DataFormat", plain.DataFormat, iRow, checkValueType: true);
 	}
     /// <param name="tabCreated">当创建表、重命名表时，应为false，避免循环调用</param>
     public bool Save(ref ESDBField x, DBMSTypes dBMSTypes, bool tabCreated = false, IDBAccessor dba = null)
@@ -190,13 +190,13 @@ public class ESDBFieldRepo : BOSet
                             DBHelper.AddFld(this.m_oDba, x.DtName + "_wi", x.Name, sTemp);
                             DBHelper.AddFld(this.m_oDba, x.DtName + "_bak", x.Name, sTemp);
                         } else {
-                            DBHelper.DelFldWithConstraints(this.m_oDba, x.DtName, x.Name);
-                            DBHelper.DelFldWithConstraints(this.m_oDba, x.DtName + "_wi", x.Name);
-                            DBHelper.DelFldWithConstraints(this.m_oDba, x.DtName + "_bak", x.Name);
+                            DBHelper.DropFlds(this.m_oDba, x.DtName, x.Name);
+                            DBHelper.DropFlds(this.m_oDba, x.DtName + "_wi", x.Name);
+                            DBHelper.DropFlds(this.m_oDba, x.DtName + "_bak", x.Name);
                         }
                     }
                     // Name_0 is the column name still in the database, and x.Name is the new one.
-                    if (x.TypeOrNameChanged && !x.IsVirtual)  // 实存域，数据类型修改和名称修改
+                    if (x.IsStructChanged && !x.IsVirtual)  // 实存域，数据类型修改和名称修改
                     {
                         if (!x.IsIdentity){ // 标识字段可以修改名称，但不能修改类型
                             // Only the main table is made non-null for key fields. The _wi and
@@ -268,7 +268,7 @@ public class ESDBFieldRepo : BOSet
             MainTable.SetFilter("DtId", dtId);
             // Virtual fields are left out, and rows come back ordered by FldNo.
             MainTable.SetFilter("IsVirtual", 0);
-            if (!GetList(fHasFilter: true, fAllFlds: false, sOrderBy:"FldNo", bUseView:true, sSelFldList: "FldId,FldName,BaseType,IsVirtual", sRtIds:"", useAfterSaveHandler:false, useAfterGetHandler:false))
+            if (!GetList(true, false, "FldNo", true, "FldId,FldName,BaseType,IsVirtual"))
                 return null;
             for (int i = 0; i < MainTable.RecordNum; i++) {
                 ESDBField plain = this.GetPlainBO_(i);
@@ -293,7 +293,7 @@ public class ESDBFieldRepo : BOSet
             if (string.IsNullOrEmpty(fldIds))
                 return ret;
             ClearValuesAndFilter();
-            string sFldList = MainTable.FldNames(EnumFldPrefix.none, fViewPre: true, fAlias: true, fDelimPrefix: false, fDelimPostfix: false, rtIds:"",fRTFld: true, bShowLockFld: false, bShowVirtualFld: false, sqlLimited:true, name2ExprIfVirtual: false, useQtFlag: true);
+            string sFldList = MainTable.FldNames(EnumFldPrefix.none, asAlias: true);
             string sqlSelect = "select " + sFldList;
             sqlSelect += " from " + MainTable.ViewName;
             var strs = fldIds.Split(',');
@@ -326,7 +326,7 @@ public class ESDBFieldRepo : BOSet
 		try {
             ret = new ESDBFields();
             ClearValuesAndFilter();
-            MainTable.SetFilter("BaseType", (int)CESEnum_BaseType.FpTmpFld);
+            MainTable.SetFilter("BaseType", (int)CESEnum_BaseType.esBaseTypeFpTmp);
             if (!GetList(true, false, "FldName", true, "FldId,FldName,BaseType,DtId,DtName")) return null;
             for (int i = 0; i < MainTable.RecordNum; i++) {
                 ESDBField plain = this.GetPlainBO_(i);

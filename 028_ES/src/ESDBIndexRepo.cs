@@ -47,9 +47,9 @@ public class ESDBIndexRepo : BOSet
         ESDBIndex oIdx = new ESDBIndex();
         oIdx.ExistsInDB = true;
         oIdx.Id = MainTable.GetFldValue<int>("IdxId", r);
-        // hle and Name_0 keep the loaded values so a later save can tell a new or renamed index
+        // bId and Name_0 keep the loaded values so a later save can tell a new or renamed index
         // from an unchanged one.
-        oIdx.hle = oIdx.Id;
+        oIdx.bId = oIdx.Id;
         oIdx.DtId = MainTable.GetFldValue<int>("DtId", r);
         oIdx.Name = MainTable.GetFldValue<string>("IdxName", r);
         oIdx.Name_0 = oIdx.Name;
@@ -80,7 +80,7 @@ public class ESDBIndexRepo : BOSet
     {
         // The third argument passes the previous value next to the current one, so the row is
         // updated by its old key after an id change or rename.
-        MainTable.SetFldValue("IdxId", x.Id, x.hle, r);
+        MainTable.SetFldValue("IdxId", x.Id, x.bId, r);
         MainTable.SetFldValue("DtId", x.DtId, x.DtId, r);
         MainTable.SetFldValue("IdxName", x.Name, x.Name_0, r);
         MainTable.SetFldValue("IsClustered", x.IsClustered, r, false);
@@ -114,7 +114,7 @@ public class ESDBIndexRepo : BOSet
         }
         if (!x.IsDelete)
         {
-            string idxcol = x.GetIdxCol();
+            string idxcol = x.GetValueStr();
             DBHelper.CreateIndex(m_oDba, x.DtName, x.Name, idxcol, x.IsUnique, x.IsClustered);
             if (DBHelper.TableExists(m_oDba, x.DtName + "_wi"))
             {
@@ -182,22 +182,22 @@ public class ESDBIndexRepo : BOSet
         try
         {
             BeginTrans(ref flag);
-            if (idxs.hlf.Count > 0)
+            if (idxs.IdxDeleted.Count > 0)
             {
                 ClearFilter();
                 // All removed ids go into one "in" filter: the first value sets it and the rest
                 // are appended, so a single Delete covers them.
-                MainTable.SetFilter("IdxId", idxs.hlf[0].Id, "in");
-                for (int i = 1; i < idxs.hlf.Count; i++)
+                MainTable.SetFilter("IdxId", idxs.IdxDeleted[0].Id, "in");
+                for (int i = 1; i < idxs.IdxDeleted.Count; i++)
                 {
-                    MainTable.AddValue2Filter("IdxId", idxs.hlf[i].Id);
+                    MainTable.AddValue2Filter("IdxId", idxs.IdxDeleted[i].Id);
                 }
                 bool flag2 = Delete(true, false, true);
                 if (!flag2)
                 {
                     return false;
                 }
-                foreach (ESDBIndex idx in idxs.hlf)
+                foreach (ESDBIndex idx in idxs.IdxDeleted)
                 {
                     DBHelper.DropIndex(m_oDba, idx.DtName, idx.Name, idx.IsIndex);
                     // The drop is also sent for the "_wi" table, whether or not that table exists.
@@ -209,7 +209,7 @@ public class ESDBIndexRepo : BOSet
                 {
                     ESDBIndex idx = idxs.Item(i);
                     // The new-index check has to run before Save, because Save assigns the id.
-                    bool flag2 = (idx.hle == 0);
+                    bool flag2 = (idx.bId == 0);
                     if (!Save(ref idx, false))
                     {
                         return false;
@@ -226,7 +226,7 @@ public class ESDBIndexRepo : BOSet
             {
                 // The removal list and the change baselines are cleared only after a successful
                 // commit. On failure they stay as they were, so the same set can be saved again.
-                idxs.hlf.Clear();
+                idxs.IdxDeleted.Clear();
                 foreach (ESDBIndex x in idxs)
                 {
                     x.__n280381b4c8703632d91e387f();

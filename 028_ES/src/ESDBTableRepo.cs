@@ -545,7 +545,7 @@ public class ESDBTableRepo : cPurDtRepo
         this.MainTable.ClearValues();
         this.MainTable.SetFldValue("DtName", dtName);
         // The result is true when no other row already uses this name.
-        return !this.MainTable.oe("DtName");
+        return !this.MainTable.CheckKeyUnique("DtName");
     }
 
     public ESDBTables GetAll(CESType_FilterTable filter, bool withFlds = true, bool withRts = false)
@@ -606,7 +606,7 @@ public class ESDBTableRepo : cPurDtRepo
                 MainTable.SetFilter("IfCanMap", 1);
             }
 
-            switch (filter.tableType)
+            switch ((CESEnum_UserTableType)filter.tableType)
             {
                 case CESEnum_UserTableType.usrTable:
                     MainTable.SetFilter("BuiltIn", 0);

@@ -284,7 +284,7 @@ public class ESDBTableWordRepo : BOSet
             // A new row gets the database's own system time, passed as plain text rather than a
             // literal. An existing row keeps its loaded creation time. UpdTime always takes the
             // database time.
-            MainTable.SetFldValue("CreDate", dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), n, Enum_FldValueState.plainText);
+            MainTable.SetFldValue("CreDate", dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), n, valueState: Enum_FldValueState.plainText);
         }
         else
         {
@@ -292,7 +292,7 @@ public class ESDBTableWordRepo : BOSet
         }
         MainTable.SetFldValue("UpdUId", x.UpdUid, n);
         MainTable.SetFldValue("UpdUName", x.UpdUName, n);
-        MainTable.SetFldValue("UpdTime", dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), n, Enum_FldValueState.plainText);
+        MainTable.SetFldValue("UpdTime", dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), n, valueState: Enum_FldValueState.plainText);
 
         //ES_DataField
         BOTable subFd = SubTable("ES_DataField");
@@ -638,7 +638,7 @@ public class ESDBTableWordRepo : BOSet
             {
                 // Runs only after a successful commit, so a failed save leaves the object's saved
                 // state untouched.
-                x._havingSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return bSuc;
         }
@@ -711,11 +711,11 @@ public class ESDBTableWordRepo : BOSet
     /// <returns></returns>
     public bool CheckDtExist(string dtName)
     {
-        // Only DtName is set on the cleared main table before oe checks it, and the result is
+        // Only DtName is set on the cleared main table before CheckKeyUnique checks it, and the result is
         // negated.
         MainTable.ClearValues();
         MainTable.SetFldValue("DtName", dtName);
-        return !MainTable.oe("DtName", 0, false);
+        return !MainTable.CheckKeyUnique("DtName", 0, false);
     }
 
     /// <summary>
@@ -938,19 +938,19 @@ public class ESDBTableWordRepo : BOSet
                                 {
                                     continue;
                                 }
-                                fd.StdXml_ = tdls.ItemById(fd.StdId).dmd();
+                                fd.StdXml_ = tdls.ItemById(fd.StdId).toXmlSpec();
                                 break;
                             case CESEnum_StdType.stdTree:
                                 if (!dts_.ContainsId(fd.StdId))
                                 {
                                     continue;
                                 }
-                                fd.StdXml_ = dts_.ItemById(fd.StdId).dol();
+                                fd.StdXml_ = dts_.ItemById(fd.StdId).GetXml();
                                 break;
                             case CESEnum_StdType.stdList:
                                 if (ldds.ContainsId(fd.StdId))
                                 {
-                                    fd.StdXml_ = ldds.ItemById(fd.StdId).dng(dts_);
+                                    fd.StdXml_ = ldds.ItemById(fd.StdId).ToXml(dts_);
                                     // ListFillDesc is filled only for list classifications that
                                     // were loaded.
                                     fd.ListFillDesc = iw_ListFillDesc(fd.ListFill, ldds.ItemById(fd.StdId), dt);
@@ -1049,7 +1049,7 @@ public class ESDBTableWordRepo : BOSet
                 case CESEnum_StdType.stdDropdown://下拉菜单
                     ESStdDropdownRepo tdle = new ESStdDropdownRepo();
                     tdle.Connect(m_oConnState, "", "");
-                    stdId = tdle.dmk((System.Xml.XmlElement)emStd, stdName);
+                    stdId = tdle.ImportFromXml((System.Xml.XmlElement)emStd, stdName);
                     if (stdId==0)
                     {
                         SetErr(tdle.ErrInfo);
@@ -1088,7 +1088,7 @@ public class ESDBTableWordRepo : BOSet
                     ldr.Connect(m_oConnState, "", "");
                     // eIn receives the list that was built. Its columns are searched by name below
                     // to turn column names back into column ids.
-                    stdId = ldr.dnt((System.Xml.XmlElement)emStd, stdName, ref eIn);
+                    stdId = ldr.f_impStdListFromXml((System.Xml.XmlElement)emStd, stdName, ref eIn);
                     if (stdId == 0)
                     {
                         SetErr(ldr.ErrInfo);

@@ -171,7 +171,7 @@ public class ESDBView : cPureDt
             qry.RuleType = Enum_RuleType.eRuleQrySimple;
 
             string sel = "", tSel;
-            if (this.DefineType == CESEnum_ViewDefineType.hzh)
+            if (this.DefineType == CESEnum_ViewDefineType.Simple)
             {
                 qry.Dts = this.BaseTables;
                 qry.FilterCond = this.Filter;
@@ -317,7 +317,7 @@ public class ESDBView : cPureDt
             node.AppendChild(ndAllFlds);
             for (i = 0; i < Fields.Count; i++)
             {
-                ndAllFlds.AppendChild(Fields[i].CreateWin32Elements(doc));
+                ndAllFlds.AppendChild(Fields[i].ToXmlElement(doc));
             }
 
             xml = node.OuterXml;

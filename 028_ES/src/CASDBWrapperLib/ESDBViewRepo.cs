@@ -96,7 +96,7 @@ namespace CASDBWrapperLib
             ClearValues();
             _SetBO0(x, row);
             BOTable sbt = SubTable("ES_ViewTable");
-            sbt.SetFldValue("DtId", x.Id, x.RealId, row, null, Enum_FldValueState.normal, true, false);
+            sbt.SetFldValue("DtId", x.Id, x.Id_0, row, null, Enum_FldValueState.normal, true, false);
             sbt.SetFldValue("DefineType", (Int32)x.DefineType, row, false, null, Enum_FldValueState.normal, true, false, true);
             sbt.SetFldValue("DefineData", x.DefineData, row, false, null, Enum_FldValueState.normal, true, false, true);
             sbt.SetFldValue("SelectStmt", x.SelectStmt, row, false, null, Enum_FldValueState.normal, true, false, true);
@@ -200,7 +200,7 @@ namespace CASDBWrapperLib
                     if (string.IsNullOrEmpty(x.SelectStmt)) { SetErr(24204); return false; }
                     if (!RefreshDirectSql(ref x)) { return false; }
                 }
-                else if (!x.RefreshDesigner(m_oConnState, ref ruleReturn, replaceDtName, replaceFldNames))//根据消息刷新视图设计器提供的数据
+                else if (!x._getSpec(m_oConnState, ref ruleReturn, replaceDtName, replaceFldNames))//根据消息刷新视图设计器提供的数据
                 {
                     SetErr(x.ErrInfo);
                     return false;
@@ -262,7 +262,7 @@ namespace CASDBWrapperLib
 
 
                 // 如果有改名, 则先drop老的视图
-                if (!string.IsNullOrEmpty(x.OldName)) { _DropView(x.OldName); }
+                if (!string.IsNullOrEmpty(x.Name_0)) { _DropView(x.Name_0); }
 
                 // 创建sql试图
                 _CreateView(x.Name, x.CreateStmt);
@@ -270,7 +270,7 @@ namespace CASDBWrapperLib
                 r = CommitTrans(ref tmpTrans);
                 if (r && !this.m_bInTransTriggerByOther)
                 {
-                    x.SetSaved();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 return r;
             }
@@ -436,7 +436,7 @@ namespace CASDBWrapperLib
             try
             {
                 ESType_RuleRelation ruleReturn = new ESType_RuleRelation();
-                if (!x.RefreshDesigner(m_oConnState, ref ruleReturn, replaceDtName, replaceFldNames))
+                if (!x._getSpec(m_oConnState, ref ruleReturn, replaceDtName, replaceFldNames))
                 {
                     SetErr(x.ErrInfo);
                     return false;
@@ -462,14 +462,14 @@ namespace CASDBWrapperLib
                 }
 
                 // 如果有改名, 则先drop老的视图
-                if (!string.IsNullOrEmpty(x.OldName)) { _DropView(x.OldName); }
+                if (!string.IsNullOrEmpty(x.Name_0)) { _DropView(x.Name_0); }
 
                 _CreateView(x.Name, x.CreateStmt);
 
                 r = CommitTrans(ref tmpTrans);
                 if (r)
                 {
-                    x.SetSaved();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 return r;
             }
@@ -544,9 +544,9 @@ namespace CASDBWrapperLib
                             x.Fields.Add(fName, newFld, 0);
                         }
                         // 旧有属性ui设计器和关系定义使用
-                        if (x.OldFields.ContainsKey(fName))
+                        if (x.OrgFields.ContainsKey(fName))
                         {
-                            oldFld = x.OldFields.Item(fName);
+                            oldFld = x.OrgFields.Item(fName);
                             if (newFld.Id == 0)
                             {
                                 newFld.Id = oldFld.Id;
@@ -580,13 +580,13 @@ namespace CASDBWrapperLib
                 var origName = x.Name;
                 x.ExistsInDB = false;
                 x.Name = newName;
-                x.OldName = "";
+                x.Name_0 = "";
                 x.Id = 0;
-                x.RealId = 0;
+                x.Id_0 = 0;
                 for (int i = 0; i < x.Fields.Count; i++)
                 {
                     x.Fields[i].Id = 0;
-                    x.Fields[i].RealId = 0;
+                    x.Fields[i].Id_0 = 0;
                 }
 
                 // 刷新视图设计数据
@@ -849,7 +849,7 @@ namespace CASDBWrapperLib
             for (Int32 i = 0; i < elemRoot.ChildNodes.Count; i++)
             {
                 fld = new ESDBField();
-                fld.FromXml(((System.Xml.XmlElement)elemRoot.ChildNodes[i]));
+                fld.LoadFromXml(((System.Xml.XmlElement)elemRoot.ChildNodes[i]));
 
                 if (view.Fields.ContainsKey(fld.Name))
                 {

@@ -127,7 +127,7 @@ namespace ES_Pub_Functions
         /// <param name="rs"></param>
         /// <param name="flds">指定要解密的字段名,为空表示所有字符型列</param>
         /// <returns></returns>
-        public static IESRecordset DataDecryptSM4_rs(this IESRecordset rs, string flds)
+        public static IESRecordset DataDecryptSM4_rs(this IESRecordset rs, string flds = "")
         {
             try
             {
