@@ -17,7 +17,7 @@ public abstract class IDBM20 : BOSet
 
     public bool ExistsNullDB(string db)
     {
-        return DBHelper.gni(this.m_oDba, db);
+        return DBHelper.ExistsNullDB(this.m_oDba, db);
     }
 
     public abstract bool CheckDbExists(string dbName);
@@ -796,7 +796,7 @@ public abstract class IDBM20 : BOSet
         cESM obj = new cESM();
         obj.Connect(sc, "", "");
 
-        if (!obj.afc())
+        if (!obj.ResaveSpec())
         {
             this.ThrowError(obj.ErrInfo);
         }

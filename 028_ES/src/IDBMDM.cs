@@ -68,7 +68,7 @@ public class IDBMDM : IDBM20
 			#region 连接字符串
 			string dbPwd = st.pwd;
 			if (st.pwdPlain == 0)
-				dbPwd = DBHelper.gmx(st.pwd, false);
+				dbPwd = DBHelper.DecryptInner(st.pwd, false);
 			dbPwd = dbPwd.Replace("\"", "\"\"\"\"");
 			#endregion
 			#region 获取备份时使用的数据库名
@@ -251,7 +251,7 @@ public class IDBMDM : IDBM20
 			#region 连接字符串
 			string dbPwd = st.pwd;
 			if (st.pwdPlain == 0)
-				dbPwd = DBHelper.gmx(st.pwd, false);
+				dbPwd = DBHelper.DecryptInner(st.pwd, false);
 			dbPwd = dbPwd.Replace("\"", "\"\"\"\"");
 			#endregion
 			#region manageTool

@@ -140,7 +140,7 @@ public class IDBMKingbaseES : IDBM20
 			#region 连接字符串
 			string dbPwd = st.pwd;
 			if (st.pwdPlain == 0)
-				dbPwd = DBHelper.gmx(st.pwd, false);
+				dbPwd = DBHelper.DecryptInner(st.pwd, false);
 			dbPwd = dbPwd.Replace("\"", "\"\"\"\"");
 			#endregion
 			#region 获取备份时使用的架构名
@@ -343,7 +343,7 @@ public class IDBMKingbaseES : IDBM20
 			}
 			string dbPwd = st.pwd;
 			if (st.pwdPlain == 0)
-				dbPwd = DBHelper.gmx(st.pwd, false);
+				dbPwd = DBHelper.DecryptInner(st.pwd, false);
 			dbPwd = dbPwd.Replace("\"", "\"\"\"\"");
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
@@ -394,7 +394,7 @@ public class IDBMKingbaseES : IDBM20
 	private string fbo()
 	{
 		string sql = "SELECT TOP 1 sourcefile FROM sys_settings WHERE SOURCE='configuration file'";
-		using (var dba = DBHelper.CreateNewDba(this.m_oDba.connInfo))
+		using (var dba = DBHelper.CreateDba(this.m_oConnState))
         {
             string configFile = dba.ExecQuery(sql).get_fieldsText(0, "");
             if (string.IsNullOrEmpty(configFile))

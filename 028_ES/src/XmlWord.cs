@@ -1396,7 +1396,7 @@ public class XmlWord : IDisposable
                 case CESEnum_FontClass.Custom:
                     {
                         //自定义格式
-                        retStr = ESCustomFormat.gok(retStr, customType);
+                        retStr = ESCustomFormat.Format(retStr, customType);
                         break;
                     }
             }

@@ -967,6 +967,6 @@ public class cIDBM : BOSet
 
     public bool ExistsNullDB(string db)
     {
-        return DBHelper.gni(this.m_oDba, db);
+        return DBHelper.ExistsNullDB(this.m_oDba, db);
     }
 }

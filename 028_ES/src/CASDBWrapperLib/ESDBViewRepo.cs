@@ -831,7 +831,7 @@ namespace CASDBWrapperLib
             {
                 var vcRepo = new ESViewClassRepo();
                 vcRepo.Connect(this.m_oConnState);
-                view.ClassId = vcRepo.GetByFullName(view.ClassFullName);
+                view.ClassId = vcRepo.GetOrCreateByFullName(view.ClassFullName);
             }
             if (!view.ExistsInDB)
             {

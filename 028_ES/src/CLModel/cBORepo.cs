@@ -249,8 +249,8 @@ namespace CLModel
             x.ObjType = (CESEnum_objType)MainTable.GetFldValue<int>("ObjType", index);
             x.OpType = (CESEnum_opType)MainTable.GetFldValue<int>("OpType", index);
             x.No = MainTable.GetFldValue<string>("ObjNo", index);
-            // ut keeps the loaded number and is passed as the old value of ObjNo on save.
-            x.ut = x.No;
+            // checkoutRowNoSn keeps the loaded number and is passed as the old value of ObjNo on save.
+            x.checkoutRowNoSn = x.No;
             x.CreUid = MainTable.GetFldValue<int>("CreUId", index);
             x.CreUName = MainTable.GetFldValue<string>("CreUName", index);
             x.CreTime = MainTable.GetFldValue<DateTime>("CreTime", index);
@@ -461,11 +461,11 @@ namespace CLModel
             // for its unique key.
             if (string.IsNullOrEmpty(x.No))
             {
-                MainTable.SetFldValue("ObjNo", x.ObjId, x.ut, i);
+                MainTable.SetFldValue("ObjNo", x.ObjId, x.checkoutRowNoSn, i);
             }
             else
             {
-                MainTable.SetFldValue("ObjNo", x.No, x.ut, i);
+                MainTable.SetFldValue("ObjNo", x.No, x.checkoutRowNoSn, i);
             }
             
             MainTable.SetFldValue("CreUId", x.CreUid, i, false, null, Enum_FldValueState.normal, true, false, true);

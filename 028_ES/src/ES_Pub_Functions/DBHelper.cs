@@ -2125,6 +2125,51 @@ namespace ES_Pub_Functions
             dba.ExecSql(ref sql, cols);
         }
         /// <summary>
+        /// 是否存在的是空数据库
+        /// </summary>
+        /// <param name="db"></param>
+        /// <returns></returns>
+        public static bool ExistsNullDB(IDBAccessor dba, string db)
+        {
+            try
+            {
+                string sql = "";
+                if (dba.DBMSType == DBMSTypes.dbmsSQLServer)
+                {
+                    sql = string.Format("select count(*) from {0}..sysobjects where xtype='U'",
+                                db);
+                }
+                else if (dba.DBMSType == DBMSTypes.dbmsKingBase || dba.DBMSType == DBMSTypes.dbmsOpenGauss)
+                {
+                    sql = "select count(*) from pg_tables where schemaname = ?";
+                }
+                else if (dba.DBMSType == DBMSTypes.dbmsDM)
+                {
+                    sql = "select count(*) from dba_tables where owner = ?";
+                }
+                else
+                {
+                    throw new System.Exception("unknown " + dba.DBMSType.ToString());
+                }
+                cESParams cols = new cESParams();
+                if (dba.DBMSType == DBMSTypes.dbmsKingBase || dba.DBMSType == DBMSTypes.dbmsOpenGauss)
+                    cols.SetText(0, "db", db.ToLower());
+                else if (dba.DBMSType == DBMSTypes.dbmsDM)
+                    cols.SetText(0, "db", db);
+                IESRecordset rs = dba.ExecQuery(sql, cols);
+                using (rs)
+                {
+                    // Any error, or a null result, counts as "not empty".
+                    if (rs == null) return false;    // 出错
+                    return rs.get_fieldsInt(0) == 0;
+                }
+            }
+            catch (System.Exception)
+            {
+                return false;
+            }
+        }
+        /// <summary>
         /// Check if the table exists.
         /// </summary>
         /// <param name="tabName"></param>
