@@ -339,7 +339,7 @@ public class ESDBFieldRepo : BOSet
         }
         return ret;
 	}
-    internal void UpdateName(ESDBField x, string dtName)
+    internal void UpdateOneField(ESDBField x, string dtName)
     {
         ClearValues();
         SetPlainBO_(ref x, m_oDba.DBMSType);

@@ -106,6 +106,28 @@ public class LocalDB : BaseDBOperator
         }
     }
 
+    /// <summary>Whether a field of template rtId has a standard (ES_Rtfs.StdId) in the local copy; false on an error.</summary>
+    public bool GetTmpHasConfiguredStds(string rtId, ref bool has)
+    {
+        bool loaded = false;
+        if (!dhg(rtId, ref loaded)) return false;
+        IESRecordset rs = m_oLocal.ExecQuery("select count(*) from ES_Rtfs where RtId=? and StdId<>0", Param("RtId", rtId));
+        if (rs == null)
+        {
+            SetErr(m_oLocal.errDescription, CESEnum_ErrType.Customed);
+            return false;
+        }
+        has = Convert.ToInt32(rs.get_fields(0, 0)) > 0;
+        return true;
+    }
+
+    static cESParams Param(string name, string value)
+    {
+        cESParams p = new cESParams();
+        p.SetText(0, name, value);
+        return p;
+    }
+
     /// <summary>A local table: name with the columns that stand in the local database, its values and filters cleared when clear.</summary>
     public BOTable dhr(string name, bool clear)
     {

@@ -2124,6 +2124,36 @@ namespace ES_Pub_Functions
             }
             dba.ExecSql(ref sql, cols);
         }
+        // 判断是否是客户端的数据库
+        public static bool IsESdb(IDBAccessor dba, string db)
+        {
+            bool v = false;
+            // SQL Server checks db..sysobjects directly. DM and the pg-style engines bind db as the
+            // schema name.
+            string sql = string.Format("select * from {0}..sysobjects where name='{1}' and xtype='U'",
+                            db, "ES_HomeInfo");
+            if (dba.DBMSType == DBMSTypes.dbmsDM)
+            {
+                sql = string.Format("select * from sysobjects where name='{0}' and subtype$ = 'UTAB' and schid=(select id from sysobjects where name=? and type$='SCH')",
+                               "ES_HomeInfo");
+            }
+            else if (dba.DBMSType == DBMSTypes.dbmsKingBase || dba.DBMSType == DBMSTypes.dbmsOpenGauss)
+            {
+                sql = "SELECT * FROM information_schema.tables c WHERE table_schema=? AND table_name='es_homeinfo'";
+            }
+
+            cESParams cols = new cESParams();
+            if (dba.DBMSType == DBMSTypes.dbmsDM)
+                cols.SetText(0, "db", db);
+            else if (dba.DBMSType == DBMSTypes.dbmsKingBase || dba.DBMSType == DBMSTypes.dbmsOpenGauss)
+                cols.SetText(0, "db", db.ToLower());
+            IESRecordset rs = dba.ExecQuery(sql, cols);
+            using (rs)
+            {
+                v = rs.rowCount > 0;
+            }
+            return v;
+        }
         /// <summary>
         /// 是否存在的是空数据库
         /// </summary>
