@@ -938,19 +938,19 @@ public class ESDBTableWordRepo : BOSet
                                 {
                                     continue;
                                 }
-                                fd.StdXml_ = tdls.ItemById(fd.StdId).toXmlSpec();
+                                fd.StdXml_ = tdls.ItemById(fd.StdId).ToExportDesc();
                                 break;
                             case CESEnum_StdType.stdTree:
                                 if (!dts_.ContainsId(fd.StdId))
                                 {
                                     continue;
                                 }
-                                fd.StdXml_ = dts_.ItemById(fd.StdId).GetXml();
+                                fd.StdXml_ = dts_.ItemById(fd.StdId).ToExportDesc();
                                 break;
                             case CESEnum_StdType.stdList:
                                 if (ldds.ContainsId(fd.StdId))
                                 {
-                                    fd.StdXml_ = ldds.ItemById(fd.StdId).ToXml(dts_);
+                                    fd.StdXml_ = ldds.ItemById(fd.StdId).ToExportDesc(dts_);
                                     // ListFillDesc is filled only for list classifications that
                                     // were loaded.
                                     fd.ListFillDesc = iw_ListFillDesc(fd.ListFill, ldds.ItemById(fd.StdId), dt);

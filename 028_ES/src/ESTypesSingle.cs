@@ -95,6 +95,11 @@ public class CESType_URuleFill
     internal bool blnCondLinkFlag = false;
     internal string strInitValue = "";
     internal string strMaxValueOfValueRange = "";
+    // Set while a rule builds its SQL from Expr, read when the update or insert statement is written.
+    internal string FinalSql = "";
+    internal string RealFldName = "";
+    internal bool IsRefAgg;
+    internal XmlElement ExprNode;
 }
 
 /// <summary>

@@ -29,6 +29,11 @@ namespace ESBasic.RuleConfigExp
         normal,
         isNull,
         plainText,
+        // Other spellings of isNull that callers use.
+        nodata = isNull,
+        isnull = isNull,
+        DbNull = isNull,
+        valNull = isNull,
     }
 
     public enum Enum_FuncOpType
