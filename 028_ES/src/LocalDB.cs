@@ -11,8 +11,15 @@ public class LocalDB : BaseDBOperator
     static readonly string[] TemplateTables = { "ES_Rtts", "ES_v_Rtts", "ES_Rtfs", "ES_v_Rtfs", "ES_RtfLink", "ES_v_RtfLink",
         "ES_RTF_STD", "ES_v_RtfStd", "ES_v_RtfMatchOnSameFld", "ES_WorkFlow", "ES_WfTask", "ES_AttchFld", "ES_RuleQry",
         "ES_RuleWebApiReader", "ES_DataTable" };
-    /// <summary>The work tables of a case, emptied before the next case's data is written.</summary>
+    /// <summary>The work tables of a case (the columns cESM and cRuleAgent write), emptied before the next case's data is written.</summary>
     static readonly string[] CaseTables = { "case_dd", "case_dd_rf", "case_dd_v", "case_pic", "case_link", "case_formcontrol" };
+    static readonly string[] CaseTableColumns = {
+        "kk varchar(50), cboName varchar(100), colOnSheet int, ddType int, canEdit int, baseType int, waiting int, SpecialBaseType int",
+        "kk varchar(50), cboName varchar(100), rtfId int, rttId int, rn int, cn int, locked int",
+        "kk varchar(50), cboName varchar(100), v varchar(4000)",
+        "kk varchar(50), no varchar(50), state int, name varchar(500), type varchar(20), path varchar(1000), rtfId int, sh int, r int, c int, w int, h int",
+        "kk varchar(50), no varchar(50), state int, name varchar(500), type varchar(20), path varchar(1000), rtfId int, sh int, r int, c int, display varchar(1000), fileName varchar(500), rn int, cn int",
+        "kk varchar(50), rtfId int, stdId int" };
 
     IDBAccessor m_oLocal;
     /// <summary>RtId → the template version (ES_Tmp.Ver) whose definition stands in the local database.</summary>
@@ -26,11 +33,16 @@ public class LocalDB : BaseDBOperator
     /// <summary>The local key, from which DBHelper.CreateDba2Local reaches the same file.</summary>
     public string hlz { get { return m_sLocalDbKey; } }
 
-    /// <summary>Attaches the local database of key to the connection st.</summary>
+    /// <summary>Attaches the local database of key to the connection st and creates the case work tables it lacks.</summary>
     public void dgt(CESTypeConnState st, string key)
     {
         Connect(st, "", key);
         m_oLocal = DBHelper.CreateDba2Local(key, "");
+        for (int i = 0; i < CaseTables.Length; i++)
+        {
+            string sql = "create table if not exists " + CaseTables[i] + " (" + CaseTableColumns[i] + ")";
+            if (!m_oLocal.ExecSql(ref sql)) throw new ESProgException(m_oLocal.errDescription);
+        }
     }
 
     /// <summary>Opens the local database of key (OpenLocalDB).</summary>
@@ -44,7 +56,7 @@ public class LocalDB : BaseDBOperator
     {
         foreach (string t in CaseTables)
         {
-            if (DBHelper.CheckTableExists(m_oLocal, t))
+            if (Exists(t))
             {
                 string sql = "delete from " + t;
                 m_oLocal.ExecSql(ref sql);
@@ -142,7 +154,7 @@ public class LocalDB : BaseDBOperator
         BOTable t = new BOTable();
         t.Connect(m_oLocal);
         t.SetTableName(name);
-        if (!string.IsNullOrEmpty(name) && DBHelper.CheckTableExists(m_oLocal, name))
+        if (!string.IsNullOrEmpty(name) && Exists(name))
         {
             IESRecordset rs = m_oLocal.ExecQuery("select * from " + name + " where 1=0");
             if (rs != null) AddFields(t, rs);
@@ -163,7 +175,7 @@ public class LocalDB : BaseDBOperator
     /// <summary>Writes the case row kk of the local table name: the rows of rs, or one empty row when rs is null.</summary>
     public void dhq(string name, string kk, IESRecordset rs)
     {
-        if (!DBHelper.CheckTableExists(m_oLocal, name))
+        if (!Exists(name))
         {
             string create = "create table " + name + " (kk varchar(50))";
             m_oLocal.ExecSql(ref create);
@@ -246,10 +258,12 @@ public class LocalDB : BaseDBOperator
             }
             IESRecordset rs = m_oDba.SelectTable(t, "*", where);
             if (rs == null) throw new ESProgException(m_oDba.errDescription);
-            if (!DBHelper.CheckTableExists(m_oLocal, t))
+            if (!Exists(t))
             {
-                BOTable tab = dhd(t, rs);
-                if (!tab.Create(true, -1)) throw new ESProgException(tab.ErrDescription);
+                StringBuilder cs = new StringBuilder();
+                for (int i = 0; i < rs.fieldCount; i++) cs.Append(i == 0 ? "" : ", ").Append(rs.get_fieldName(i));
+                string create = "create table " + t + " (" + cs + ")";
+                if (!m_oLocal.ExecSql(ref create)) throw new ESProgException(m_oLocal.errDescription);
             }
             else if (byRt)
             {
@@ -261,6 +275,14 @@ public class LocalDB : BaseDBOperator
             }
             RsToLocalDB(rs, t, m_oLocal);
         }
+    }
+
+    /// <summary>Whether the local database holds the table name.</summary>
+    bool Exists(string name)
+    {
+        IESRecordset rs = m_oLocal.ExecQuery("select name from sqlite_master where type='table' and name=? collate nocase", Param("name", name));
+        if (rs == null) throw new ESProgException(m_oLocal.errDescription);
+        return !rs.eof;
     }
 
     static void AddFields(BOTable t, IESRecordset rs)
