@@ -213,11 +213,13 @@ namespace CASDBWrapperLib
                 _GenId(ref dt);
 
                 // 检测Sql中所包含的Df，要求Df存在
-                var dnBuilder = x.GetDfIdString4RelaTab_dynamic_Name();
+                var dnBuilder = ruleReturn.RelaDataFields;
                 if (!string.IsNullOrEmpty(dnBuilder))
                 {
-                    m_oDDRelas.JoinTrans(this.m_oDba);
-                    if (!m_oDDRelas.chkObjExists(Enum_DataRef_ObjType.eObjIsDF, dnBuilder, false))
+                    ESDBFieldRepo dfRepo = new ESDBFieldRepo();
+                    dfRepo.JoinTrans(this.m_oDba);
+                    ESDBFields dfs = dfRepo.GetList(dnBuilder);
+                    if (dfs == null || dfs.Count < dnBuilder.Split(',').Distinct().Count())
                     {
                         SetErr(24103);
                         return false;
