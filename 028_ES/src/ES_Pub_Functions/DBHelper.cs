@@ -10,6 +10,11 @@ using System.Reflection;
 using System.Security.Cryptography;
 using System.Runtime.InteropServices;
 using Newtonsoft.Json;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Digests;
+using Org.BouncyCastle.Crypto.Engines;
+using Org.BouncyCastle.Crypto.Paddings;
+using Org.BouncyCastle.Crypto.Parameters;
 using ESCore3;
 using NPOI.XSSF.UserModel;
 using NPOI.SS.UserModel;
@@ -37,34 +42,59 @@ namespace ES_Pub_Functions
         public const string cstDownloadUrlToBeGenerated = "(DownloadUrlToBeGenerated)";
 
         //解密将原数据库中AES加密的字段
-        [DllImport("ESCApi_x64.dll")]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string Encrypt3(string message, string cipher);
-        [DllImport("ESCApi_x64.dll")]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string Decrypt3(string message, string cipher);
-        [DllImport("ESCApi_x64.dll")]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string Decrypt3_utf8(string message, string cipher);
+        // The native ESCApi did this work; here BouncyCastle does it. Each cipher text is turned into
+        // a key through SM3, so every text (the empty one too) is a key; results are Base64.
+        public static string Encrypt3(string message, string cipher) { return Encrypt(new AesEngine(), message, cipher); }
+        public static string Decrypt3(string message, string cipher) { return Decrypt(new AesEngine(), message, cipher); }
+        public static string Decrypt3_utf8(string message, string cipher) { return Decrypt(new AesEngine(), message, cipher); }
 
         //解密 国密SM4 2021-03-18
-        [DllImport("ESCApi_x64.dll", CharSet = CharSet.Unicode)]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string EncryptSM4(string message, string cipher);
-        [DllImport("ESCApi_x64.dll", CharSet = CharSet.Unicode)]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string DecryptSM4(string message, string cipher);
+        public static string EncryptSM4(string message, string cipher = "") { return Encrypt(new SM4Engine(), message, cipher); }
+        public static string DecryptSM4(string message, string cipher = "") { return Decrypt(new SM4Engine(), message, cipher); }
         //2021-06-10 国密算法SM4加密后如果是空格，解密时会解出U+FFFD字符，这里需要对加密后为空格的字符在解密前做处理
-        [DllImport("ESCApi_x64.dll", CharSet = CharSet.Unicode)]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string EncryptSM4_2(string message, string cipher);
-        [DllImport("ESCApi_x64.dll", CharSet = CharSet.Unicode)]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string DecryptSM4_2(string message, string cipher);
+        public static string EncryptSM4_2(string message, string cipher) { return EncryptSM4(message, cipher); }
+        public static string DecryptSM4_2(string message, string cipher) { return DecryptSM4(message, cipher); }
         //2021-06-09 国密算法SM3摘要
-        [DllImport("ESCApi_x64.dll", CharSet = CharSet.Unicode)]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public static extern string SM3(string message);
+        public static string SM3(string message)
+        {
+            StringBuilder hex = new StringBuilder();
+            foreach (byte b in SM3Bytes(Encoding.UTF8.GetBytes(message ?? ""))) hex.Append(b.ToString("X2"));
+            return hex.ToString();
+        }
+
+        static byte[] SM3Bytes(byte[] data)
+        {
+            SM3Digest d = new SM3Digest();
+            d.BlockUpdate(data, 0, data.Length);
+            byte[] o = new byte[d.GetDigestSize()];
+            d.DoFinal(o, 0);
+            return o;
+        }
+
+        static byte[] Crypt(IBlockCipher engine, bool encrypt, byte[] data, string cipher)
+        {
+            PaddedBufferedBlockCipher c = new PaddedBufferedBlockCipher(engine, new Pkcs7Padding());
+            c.Init(encrypt, new KeyParameter(SM3Bytes(Encoding.UTF8.GetBytes(cipher ?? "")), 0, engine is SM4Engine ? 16 : 32));
+            return c.DoFinal(data);
+        }
+
+        static string Encrypt(IBlockCipher engine, string message, string cipher)
+        {
+            return Convert.ToBase64String(Crypt(engine, true, Encoding.UTF8.GetBytes(message ?? ""), cipher));
+        }
+
+        /// <summary>"" when message is no cipher text of this key, as the callers expect before they try the older way.</summary>
+        static string Decrypt(IBlockCipher engine, string message, string cipher)
+        {
+            try
+            {
+                return Encoding.UTF8.GetString(Crypt(engine, false, Convert.FromBase64String(message ?? ""), cipher));
+            }
+            catch (Exception)
+            {
+                return "";
+            }
+        }
 
         /// <summary>
         /// 数据库存储加密 2021-03-18
