@@ -241,40 +241,44 @@ public class LocalDB : BaseDBOperator
         return rs.eof ? 0 : Convert.ToInt32(rs.get_fields(0, 0) is DBNull ? 0 : rs.get_fields(0, 0));
     }
 
-    /// <summary>Replaces the rows of template rtId in each local copy of TemplateTables by the application database's.</summary>
+    /// <summary>
+    /// Replaces the local rows of template rtId by the application database's: its rows of TemplateTables,
+    /// the routes of its process (ES_WfLink) and the field settings of its tasks (ES_WftFld).
+    /// </summary>
     void CopyTemplates(string rtId)
     {
-        foreach (string t in TemplateTables)
+        foreach (string t in TemplateTables) CopyRows(t, "RtId", "?", rtId);
+        CopyRows("ES_WfLink", "PId", "select PId from ES_WorkFlow where RtId=?", rtId);
+        CopyRows("ES_WftFld", "TId", "select TId from ES_WfTask where RtId=?", rtId);
+    }
+
+    /// <summary>
+    /// Copies the rows of t whose key is in keys (SQL that takes rtId) into the local t, replacing the local
+    /// ones; a table without the key column is copied whole, and one the application database lacks is left out.
+    /// </summary>
+    void CopyRows(string t, string key, string keys, string rtId)
+    {
+        IESRecordset cols = m_oDba.ExecQuery("select * from " + t + " where 1=0");
+        if (cols == null) return;
+        bool byKey = false;
+        for (int i = 0; i < cols.fieldCount; i++) byKey |= string.Equals(cols.get_fieldName(i), key, StringComparison.OrdinalIgnoreCase);
+        string where = byKey ? " where " + key + " in (" + keys + ")" : "";
+        IESRecordset rs = m_oDba.ExecQuery("select * from " + t + where, byKey ? Param("RtId", rtId) : null);
+        if (rs == null) throw new ESProgException(m_oDba.errDescription);
+        string sql;
+        if (!Exists(t))
         {
-            IESRecordset cols = m_oDba.ExecQuery("select * from " + t + " where 1=0");
-            if (cols == null) throw new ESProgException(m_oDba.errDescription);
-            bool byRt = false;
-            for (int i = 0; i < cols.fieldCount; i++) byRt |= string.Equals(cols.get_fieldName(i), "RtId", StringComparison.OrdinalIgnoreCase);
-            cESParams where = null;
-            if (byRt)
-            {
-                where = new cESParams();
-                where.SetText(0, "RtId", rtId);
-            }
-            IESRecordset rs = m_oDba.SelectTable(t, "*", where);
-            if (rs == null) throw new ESProgException(m_oDba.errDescription);
-            if (!Exists(t))
-            {
-                StringBuilder cs = new StringBuilder();
-                for (int i = 0; i < rs.fieldCount; i++) cs.Append(i == 0 ? "" : ", ").Append(rs.get_fieldName(i));
-                string create = "create table " + t + " (" + cs + ")";
-                if (!m_oLocal.ExecSql(ref create)) throw new ESProgException(m_oLocal.errDescription);
-            }
-            else if (byRt)
-            {
-                m_oLocal.DeleteTable(t, where);
-            }
-            else
-            {
-                m_oLocal.DeleteTable(t);
-            }
-            RsToLocalDB(rs, t, m_oLocal);
+            StringBuilder cs = new StringBuilder();
+            for (int i = 0; i < rs.fieldCount; i++) cs.Append(i == 0 ? "" : ", ").Append(rs.get_fieldName(i));
+            sql = "create table " + t + " (" + cs + ")";
         }
+        else
+        {
+            sql = "delete from " + t + where;
+        }
+        if (!m_oLocal.ExecSql(ref sql, byKey && sql.StartsWith("delete") ? Param("RtId", rtId) : null))
+            throw new ESProgException(m_oLocal.errDescription);
+        RsToLocalDB(rs, t, m_oLocal);
     }
 
     /// <summary>Whether the local database holds the table name.</summary>
