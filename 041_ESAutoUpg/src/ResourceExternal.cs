@@ -136,4 +136,12 @@ internal static class ResourceExternal
         // Passes no parameters, so any '@' marks in the text are left as they are.
         return ResourceExternal.ErrMsg(recourceId);
     }
+
+    /// <summary>Keys of the messages xlFunc reports on a cell address; a key stands for its message where no resource text is found.</summary>
+    public static class MsgID
+    {
+        public const string Invalid_CellRng = "Invalid_CellRng";
+        public const string Invalid_CellRow = "Invalid_CellRow";
+        public const string BadRowSum = "BadRowSum";
+    }
 }
