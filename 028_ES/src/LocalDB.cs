@@ -193,21 +193,11 @@ public class LocalDB : BaseDBOperator
         m_oLocal.InsertTable(name, row);
     }
 
-    /// <summary>Inserts every row of rs into the existing table tableName of dba.</summary>
+    /// <summary>Inserts every row of rs into the existing table tableName of dba, which has a column kk (left empty).</summary>
     public static void RsToLocalDB(IESRecordset rs, string tableName, IDBAccessor dba)
     {
-        for (rs.MoveFirst(); !rs.eof; rs.MoveNext())
-        {
-            cESParams row = new cESParams();
-            for (int i = 0; i < rs.fieldCount; i++)
-            {
-                object v = rs.get_fields(i);
-                DBHelper.SetColObject(ref row, rs.get_fieldName(i), v, rs.get_fieldType(i), v == null || v is DBNull);
-            }
-            if (!dba.InsertTable(tableName, row))
-                throw new ESProgException(dba.errDescription);
-        }
-        rs.MoveFirst();
+        if (!dba.SaveIntoLocalDB(rs, tableName, null, ""))
+            throw new ESProgException(dba.errDescription);
     }
 
     /// <summary>Copies the local database into the file fileName.</summary>
@@ -268,8 +258,8 @@ public class LocalDB : BaseDBOperator
         string sql;
         if (!Exists(t))
         {
-            StringBuilder cs = new StringBuilder();
-            for (int i = 0; i < rs.fieldCount; i++) cs.Append(i == 0 ? "" : ", ").Append(rs.get_fieldName(i));
+            StringBuilder cs = new StringBuilder("kk varchar(50)");
+            for (int i = 0; i < rs.fieldCount; i++) cs.Append(", ").Append(rs.get_fieldName(i)).Append(' ').Append(SqliteType(rs.get_fieldType(i)));
             sql = "create table " + t + " (" + cs + ")";
         }
         else
@@ -287,6 +277,18 @@ public class LocalDB : BaseDBOperator
         IESRecordset rs = m_oLocal.ExecQuery("select name from sqlite_master where type='table' and name=? collate nocase", Param("name", name));
         if (rs == null) throw new ESProgException(m_oLocal.errDescription);
         return !rs.eof;
+    }
+
+    /// <summary>The column type that gives SQLite the affinity of t, so that keys compare as the server's do.</summary>
+    static string SqliteType(ESDataTypes t)
+    {
+        switch (t)
+        {
+            case ESDataTypes.Int: case ESDataTypes.BIGINT: case ESDataTypes.Long: case ESDataTypes.Boolean: return "int";
+            case ESDataTypes.Double: return "real";
+            case ESDataTypes.Blob: return "blob";
+            default: return "text";
+        }
     }
 
     static void AddFields(BOTable t, IESRecordset rs)
