@@ -892,7 +892,7 @@ public class BOTable:BaseDBOperator
     /// </summary>
     /// <param name="fldName">字段名</param>
     /// <param name="index">记录索引</param>
-    public void SetFldValueCurrentTime(string fldName, int index)
+    public void SetFldValueCurrentTime(string fldName, int index = 0)
     {
         string fNameLower = fldName.ToLower();
         BOFld fld = _ValidField(fNameLower);

@@ -212,7 +212,7 @@ namespace ES_Pub_Functions
         /// <param name="rs"></param>
         /// <param name="flds"></param>
         /// <returns></returns>
-        public static IESRecordset CasePicLinkDownloadUrlEncryptSM3_rs(this IESRecordset rs, string flds)
+        public static IESRecordset CasePicLinkDownloadUrlEncryptSM3_rs(this IESRecordset rs, string flds = "")
         {
             try
             {
