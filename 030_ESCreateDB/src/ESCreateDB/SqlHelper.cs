@@ -832,7 +832,7 @@ namespace  ESCreateDB
         /// <param name="list">列表对象</param>
         /// <param name="splitChar">列表分割符</param>
         /// <param name="dbms">当前数据库类型</param>
-        public static string AddSquareBrackets(string list, char splitChar, CLDBCommon.DBMSTypes dbms)
+        public static string AddSquareBrackets(this string list, char splitChar, CLDBCommon.DBMSTypes dbms)
         {
             if (string.IsNullOrEmpty(list)) return "";
             string newList = "";
@@ -850,7 +850,7 @@ namespace  ESCreateDB
         /// </summary>
         /// <param name="word">字段名</param>
         /// <param name="dbms">当前数据库类型</param>
-        public static string AddSquareBrackets(string word, CLDBCommon.DBMSTypes dbms)
+        public static string AddSquareBrackets(this string word, CLDBCommon.DBMSTypes dbms)
         {
             if (string.IsNullOrEmpty(word)) return "";
 
