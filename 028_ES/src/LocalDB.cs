@@ -12,14 +12,15 @@ public class LocalDB : BaseDBOperator
         "ES_RTF_STD", "ES_v_RtfStd", "ES_v_RtfMatchOnSameFld", "ES_WorkFlow", "ES_WfTask", "ES_AttchFld", "ES_RuleQry",
         "ES_RuleWebApiReader", "ES_DataTable" };
     /// <summary>The work tables of a case (the columns cESM and cRuleAgent write), emptied before the next case's data is written.</summary>
-    static readonly string[] CaseTables = { "case_dd", "case_dd_rf", "case_dd_v", "case_pic", "case_link", "case_formcontrol" };
+    static readonly string[] CaseTables = { "case_dd", "case_dd_rf", "case_dd_v", "case_pic", "case_link", "case_formcontrol", "case_format" };
     static readonly string[] CaseTableColumns = {
         "kk varchar(50), cboName varchar(100), colOnSheet int, ddType int, canEdit int, baseType int, waiting int, SpecialBaseType int",
         "kk varchar(50), cboName varchar(100), rtfId int, rttId int, rn int, cn int, locked int",
         "kk varchar(50), cboName varchar(100), v varchar(4000)",
         "kk varchar(50), no varchar(50), state int, name varchar(500), type varchar(20), path varchar(1000), rtfId int, sh int, r int, c int, w int, h int",
         "kk varchar(50), no varchar(50), state int, name varchar(500), type varchar(20), path varchar(1000), rtfId int, sh int, r int, c int, display varchar(1000), fileName varchar(500), rn int, cn int",
-        "kk varchar(50), rtfId int, stdId int" };
+        "kk varchar(50), rtfId int, stdId int",
+        "kk varchar(50), rtfId int, r int, c int, sh int, data text" };
 
     IDBAccessor m_oLocal;
     /// <summary>RtId → the template version (ES_Tmp.Ver) whose definition stands in the local database.</summary>
@@ -233,13 +234,14 @@ public class LocalDB : BaseDBOperator
 
     /// <summary>
     /// Replaces the local rows of template rtId by the application database's: its rows of TemplateTables,
-    /// the routes of its process (ES_WfLink) and the field settings of its tasks (ES_WftFld).
+    /// the routes of its process (ES_WfLink), the field settings (ES_WftFld) and the sender scopes (ES_WftAuthScope) of its tasks.
     /// </summary>
     void CopyTemplates(string rtId)
     {
         foreach (string t in TemplateTables) CopyRows(t, "RtId", "?", rtId);
         CopyRows("ES_WfLink", "PId", "select PId from ES_WorkFlow where RtId=?", rtId);
         CopyRows("ES_WftFld", "TId", "select TId from ES_WfTask where RtId=?", rtId);
+        CopyRows("ES_WftAuthScope", "TId", "select TId from ES_WfTask where RtId=?", rtId);
     }
 
     /// <summary>
