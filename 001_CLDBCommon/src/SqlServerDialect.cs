@@ -12,7 +12,8 @@ namespace CLDBCommon
     /// (as PostgreSQL folds plain names), N'x' to 'x', SELECT TOP n to LIMIT n, isnull( to
     /// coalesce(, getdate() to localtimestamp, len( to length(, newid() to gen_random_uuid(),
     /// @@identity and scope_identity() to lastval(), the types nvarchar, nchar, ntext, datetime
-    /// and tinyint to PostgreSQL's, db..table and db.dbo.table to db.table (each ES database is a
+    /// and tinyint to PostgreSQL's, a stored-procedure call (Name args, exec Name args, {call Name (args)})
+    /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
     /// enable_ignore_case_in_dquotes), and drops dbo. and with (nolock). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
@@ -80,8 +81,40 @@ namespace CLDBCommon
 
         private static bool IsWord(char c) { return char.IsLetterOrDigit(c) || c == '_' || c == '@' || c == '#' || c == '$'; }
 
+        private static readonly HashSet<string> s_statements = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        {
+            "select", "insert", "update", "delete", "with", "create", "alter", "drop", "truncate", "merge", "values",
+            "table", "begin", "commit", "rollback", "end", "abort", "start", "savepoint", "release", "set", "reset",
+            "declare", "if", "while", "return", "print", "raiserror", "go", "use", "grant", "deny", "revoke", "lock",
+            "show", "explain", "analyze", "vacuum", "copy", "do", "comment", "refresh", "reindex", "cluster",
+            "prepare", "deallocate", "open", "close", "fetch", "move", "listen", "notify", "unlisten", "discard",
+            "dbcc", "backup", "restore", "bulk", "checkpoint", "reconfigure", "kill", "waitfor", "enable", "disable",
+        };
+
+        private static readonly System.Text.RegularExpressions.Regex s_call = new System.Text.RegularExpressions.Regex(
+            @"^\s*(?:(exec|execute|call)\s+)?([A-Za-z_][\w\.]*)(?:\s*\((.*)\)|\s+(.*?))?\s*;?\s*$",
+            System.Text.RegularExpressions.RegexOptions.Singleline | System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+
+        /// <summary>
+        /// A statement that only calls a stored procedure, in the form each DBMS branch writes it
+        /// (SQL Server's "Name args" and "exec Name args", ODBC's "{call Name (args)}", openGauss's
+        /// "call Name (args)"), becomes "select * from Name(args)": the procedures are functions here.
+        /// </summary>
+        private static string ProcedureCall(string sql)
+        {
+            string s = sql.Trim();
+            if (s.StartsWith("{") && s.EndsWith("}")) s = s.Substring(1, s.Length - 2);
+            System.Text.RegularExpressions.Match m = s_call.Match(s);
+            if (!m.Success) return null;
+            string verb = m.Groups[1].Value, name = m.Groups[2].Value;
+            if (verb.Length == 0 ? s_statements.Contains(name) : name.Equals("immediate", StringComparison.OrdinalIgnoreCase)) return null;
+            string args = m.Groups[3].Success ? m.Groups[3].Value : m.Groups[4].Value;
+            return "select * from " + name + "(" + args + ")";
+        }
+
         internal static string ToPostgreSql(string sql)
         {
+            sql = ProcedureCall(sql) ?? sql;
             StringBuilder sb = new StringBuilder(sql.Length + 16);
             // The LIMIT of a TOP waits for the end of its statement or of its parentheses.
             Stack<string> limits = new Stack<string>();

@@ -134,6 +134,19 @@ namespace CLDBCommon.Tests
         }
 
         [Fact]
+        public void ProcedureCallsOfEachDbmsBranchRunAsFunctions()
+        {
+            Exec("CREATE OR REPLACE FUNCTION NextIds(a int, b int) RETURNS TABLE (id int) AS $$ SELECT a + b $$ LANGUAGE sql");
+            cESParams ps = new cESParams();
+            ps.SetInt(0, "a", 2);
+            ps.SetInt(1, "b", 3);
+            foreach (string sql in new[] { "NextIds ?,?", "exec NextIds ?, ?", "{call NextIds (?,?)}", "call NextIds (?,?)" })
+                Assert.Equal(5, dba.ExecQuery(sql, ps).get_fieldsInt(0));
+            string bad = "SELECT nosuchcolumn FROM NextIds(1, 1)";
+            Assert.False(dba.ExecSql(ref bad));
+        }
+
+        [Fact]
         public void RollbackUndoesAndCommitKeeps()
         {
             Person("Trans");
