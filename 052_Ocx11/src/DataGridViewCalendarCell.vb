@@ -15,9 +15,11 @@ Public Class DataGridViewCalendarCell
 
 
         ' Set the value of the editing control to the current cell value.
-        MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+        If Not GridConst.IsMono Then MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
         ' The cast holds because the grid builds its editing control from EditType.
         Dim ctl As DataGridViewCalendarEditingControl = CType(DataGridView.EditingControl, DataGridViewCalendarEditingControl)
+        ' Mono hands the grid to the editor only after this call; setting Value below already needs it.
+        ctl.EditingControlDataGridView = DataGridView
         ctl.Value = CDate(Me.Value)
 
     End Sub

@@ -908,6 +908,90 @@ Imports System.Xml
         eStylePopDate = 5
         eStyleImage = 6
         eStyleLink = 7
+        ' The same values under the other names the calling forms use.
+        CESEGridEsReadOnly = eStyleGeneral
+        CESGC_ETReadOnly = eStyleGeneral
+        CESGesNone = eStyleGeneral
+        CES_ReadOnly = eStyleGeneral
+        CS_GridEditStyle_Normal = eStyleGeneral
+        Disable = eStyleGeneral
+        EDITSTYLE_NONE = eStyleGeneral
+        EDIT_Normal = eStyleGeneral
+        ESC_locked = eStyleGeneral
+        ESEditStyle_Label = eStyleGeneral
+        ESEnum_GridEdit_Normal = eStyleGeneral
+        ES_Lbl = eStyleGeneral
+        ES_TextBox_Disabled = eStyleGeneral
+        ES_TextBox_ReadOnly = eStyleGeneral
+        EdNon = eStyleGeneral
+        EditNormal = eStyleGeneral
+        Edit_ReadOnly = eStyleGeneral
+        Esgcd_ReadOnly = eStyleGeneral
+        GES_NoEdit = eStyleGeneral
+        HideText = eStyleGeneral
+        Lock = eStyleGeneral
+        Normal = eStyleGeneral
+        UnModify = eStyleGeneral
+        cCEnormal = eStyleGeneral
+        eEditStyleLabel = eStyleGeneral
+        egcesNothing = eStyleGeneral
+        egrdNone = eStyleGeneral
+        esEditNone = eStyleGeneral
+        gesNone = eStyleGeneral
+        CESGC_ETEdit = eStyleText
+        EDIT_LYEDIT = eStyleText
+        ESEnum_GridEdit_TextBox = eStyleText
+        ESMyGridControlTextBox = eStyleText
+        EditBox = eStyleText
+        GridColEditStyleTextBox = eStyleText
+        Manual = eStyleText
+        Num = eStyleText
+        TexBox = eStyleText
+        Text = eStyleText
+        TextBox = eStyleText
+        TextBox_MyGrid = eStyleText
+        cesText = eStyleText
+        eEditStyleInbox = eStyleText
+        egcesTextBox = eStyleText
+        enumText = eStyleText
+        gECSTxt = eStyleText
+        CESEGridEsCheckBox = eStyleCheckBox
+        CESGC_ETCheck = eStyleCheckBox
+        Check = eStyleCheckBox
+        CheckBox = eStyleCheckBox
+        CheckBox_MyGrid = eStyleCheckBox
+        ES_Chk = eStyleCheckBox
+        Edit_CheckBox = eStyleCheckBox
+        GES_CheckBox = eStyleCheckBox
+        GridColEditStyleCheckBox = eStyleCheckBox
+        cCEchkbox = eStyleCheckBox
+        eCheckBox = eStyleCheckBox
+        gesCheck = eStyleCheckBox
+        CESGesCombList = eStyleDropDown
+        Combo = eStyleDropDown
+        ComboBox = eStyleDropDown
+        DropdownList = eStyleDropDown
+        ESEditStyle_DropDown = eStyleDropDown
+        ESGRID_COL_GVEECBO = eStyleDropDown
+        ESMyGridControlCombo = eStyleDropDown
+        ES_CbList_Free = eStyleDropDown
+        ES_Cbo = eStyleDropDown
+        EditDropList = eStyleDropDown
+        GrdCbo = eStyleDropDown
+        cCEdropdownlist = eStyleDropDown
+        cstgsCbo = eStyleDropDown
+        gesList = eStyleDropDown
+        CESGesButton = eStylePopup
+        ESC_Button = eStylePopup
+        ESGRID_COL_GVEEBTNCBO = eStylePopup
+        ESMyGridControlPopup = eStylePopup
+        GrdPopup = eStylePopup
+        PopButton = eStylePopup
+        cesPopup = eStylePopup
+        egcesChooseEditor = eStylePopup
+        gesPopup = eStylePopup
+        ePictureBox = eStyleImage
+        image = eStyleImage
     End Enum
 
     Public Enum CESEnum_GridColDataType
@@ -915,6 +999,34 @@ Imports System.Xml
         eColIsInt = 1
         eColIsDecimal = 2
         eColIsDate = 3
+        ' The same values under the other names the calling forms use.
+        CESEGridDataStr = eColIsString
+        CESGD_DTString = eColIsString
+        CESGdtText = eColIsString
+        CES_FIELD_TYPE_STRING = eColIsString
+        DATATYPE_STRING = eColIsString
+        DataTypeString = eColIsString
+        ESCString = eColIsString
+        ES_S = eColIsString
+        Esgdt_String = eColIsString
+        GDT_String = eColIsString
+        GridColDataTypeString = eColIsString
+        METString = eColIsString
+        [String] = eColIsString
+        String_MyGrid = eColIsString
+        TVarChar = eColIsString
+        TYPE_String = eColIsString
+        Text = eColIsString
+        cdString = eColIsString
+        cesString = eColIsString
+        egcdtString = eColIsString
+        egrdDataGen = eColIsString
+        enumString = eColIsString
+        esTypeString = eColIsString
+        gCDTString = eColIsString
+        [Integer] = eColIsInt
+        [Long] = eColIsInt
+        ColDataTypeTime = eColIsDate
     End Enum
     Public Function AddCol(header As String, width As Integer, Optional style As CESEnum_GridColEditStyle = CESEnum_GridColEditStyle.eStyleGeneral,
             Optional dataType As CESEnum_GridColDataType = CESEnum_GridColDataType.eColIsString, Optional headAlign As DataGridViewContentAlignment = DataGridViewContentAlignment.MiddleCenter,
@@ -1439,6 +1551,17 @@ L0:
 
 #Region "设置行格式"
 
+    ''对指定行、指定列设置Text / Value
+    ''<param name="rowIndex">指定行，基0</param>
+    ''<param name="columnIndex_">指定的列索引，基1</param>
+    Public Sub SetText(rowIndex As Integer, columnIndex_ As Integer, value As String)
+        Text(rowIndex, columnIndex_) = value
+    End Sub
+
+    Public Sub SetValue(rowIndex As Integer, columnIndex_ As Integer, value As Object)
+        Me.Value(rowIndex, columnIndex_) = value
+    End Sub
+
     ''对指定行进行设值
     ''<param name="rowIndex">指定行，基0</param>
     Public Sub SetRow(rowIndex As Integer, ParamArray values() As Object)
@@ -1903,6 +2026,14 @@ L0:
 
     Protected Overrides Sub OnColumnHeaderMouseClick(e As DataGridViewCellMouseEventArgs)
         Dim oCol As DataGridViewColumn = Columns(e.ColumnIndex)
+        ' Mono's grid raises only this event for a header click, so the header cell's own mouse
+        ' handlers (check box, filter button) are called from here there.
+        If GridConst.IsMono AndAlso oCol IsNot Nothing Then
+            For Each sHandler As String In {"OnMouseDown", "OnMouseClick"}
+                GetType(DataGridViewCell).GetMethod(sHandler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing,
+                    {GetType(DataGridViewCellMouseEventArgs)}, Nothing).Invoke(oCol.HeaderCell, {e})
+            Next
+        End If
         If oCol IsNot Nothing Then
             Dim oHeaderCell As DataGridViewAutoFilterColumnHeaderCell = TryCast(oCol.HeaderCell, DataGridViewAutoFilterColumnHeaderCell)
             If oHeaderCell IsNot Nothing Then
@@ -2338,6 +2469,25 @@ L0:
     End Function
 
 #Region "grid的Drag Drop"
+    ''鼠标按下时，记录拖动的行、拖动起始框和已选中的行。
+    Private Sub MyGrid_MouseDown(sender As Object, e As MouseEventArgs)
+        If Not AllowDrop Then Return
+        Dim hti As HitTestInfo = HitTest(e.X, e.Y)
+        m_iIndexToDrag = hti.RowIndex
+        m_arrOnMouseDownSelectedRowIndexs = Nothing
+        If Not ValidR_(m_iIndexToDrag) Then
+            m_oDragBoxFromMouseDown = Rectangle.Empty
+            Return
+        End If
+        ' The drag starts once the pointer leaves a drag-size box centred on this point.
+        Dim dragSize As Size = SystemInformation.DragSize
+        m_oDragBoxFromMouseDown = New Rectangle(New Point(e.X - dragSize.Width \ 2, e.Y - dragSize.Height \ 2), dragSize)
+        ' Pressing on a row of a multi-row selection keeps that selection for the drag.
+        If SelectedRows.Count > 1 AndAlso Rows(m_iIndexToDrag).Selected Then
+            m_arrOnMouseDownSelectedRowIndexs = (From r As DataGridViewRow In SelectedRows Select r.Index).ToArray()
+        End If
+    End Sub
+
     ''鼠标放开时，释放掉节点。
     Private Sub MyGrid_MouseUp(sender As Object, e As MouseEventArgs) Handles Me.MouseUp
         If Not AllowDrop Then Return
@@ -2523,6 +2673,11 @@ L0:
         eNoColor = 1
         eSelectedColor = 2
         eChecked = 3
+        ' The same values under the other names the calling forms use.
+        CESColor_Normal = eNoColor
+        egcWhite = eNoColor
+        CESColor_Error = eChecked
+        egcRed = eChecked
     End Enum
 
 #Region "Excel格式化"

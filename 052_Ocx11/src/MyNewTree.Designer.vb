@@ -48,7 +48,7 @@ Partial Class MyNewTree
         '
         'ImageList1
         '
-        Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ImageList1.Images.AddRange(New System.Drawing.Image() {CType(resources.GetObject("treeFind.png"), System.Drawing.Image), CType(resources.GetObject("clear.png"), System.Drawing.Image)})
         Me.ImageList1.TransparentColor = System.Drawing.Color.Transparent
         Me.ImageList1.Images.SetKeyName(0, "treeFind.png")
         Me.ImageList1.Images.SetKeyName(1, "clear.png")

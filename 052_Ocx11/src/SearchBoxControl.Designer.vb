@@ -97,7 +97,7 @@ Partial Class SearchBoxControl
         '
         'ImageList1
         '
-        Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ImageList1.Images.AddRange(New System.Drawing.Image() {CType(resources.GetObject("find"), System.Drawing.Image), CType(resources.GetObject("delete"), System.Drawing.Image)})
         Me.ImageList1.TransparentColor = System.Drawing.Color.Transparent
         Me.ImageList1.Images.SetKeyName(0, "find")
         Me.ImageList1.Images.SetKeyName(1, "delete")

@@ -145,6 +145,6 @@ public class ResourceControl
 			name = "STR_" + name;
 		}
 		// ResourceManager returns null when the entry does not exist.
-		return NfsSvrConfig.Resource.res.ResourceManager.GetString(name);
+		return NfsSvrConfig.Resource.ResourceStrings.ResourceManager.GetString(name);
 	}
 }
