@@ -2710,6 +2710,50 @@ create table if not exists ES_UserAddPropSetting (
     primary key (FldId)
 )
 ;
+create table if not exists ES_UserAddProp (
+    UserId int,
+    primary key (UserId)
+)
+;
+create table if not exists ES_DeptAddProp (
+    DeptId int,
+    primary key (DeptId)
+)
+;
+create table if not exists ES_CasePic (
+    RcId varchar(20),
+    No varchar(20),
+    RtId varchar(20),
+    RtfId int,
+    Name varchar,
+    Type varchar(20),
+    Sh int,
+    R int,
+    C int,
+    W int,
+    H int,
+    Pic bytea,
+    primary key (No)
+)
+;
+create table if not exists ES_CaseLink (
+    RcId varchar(20),
+    No varchar(20),
+    RtId varchar(20),
+    RtfId int,
+    Name varchar,
+    Type varchar(20),
+    Sh int,
+    R int,
+    C int,
+    Display varchar,
+    FileName varchar,
+    Rn int,
+    Cn int,
+    FileData bytea,
+    primary key (No)
+)
+;
 create table if not exists ES_UserBanner (
     UserId int,
     BannerId int,
