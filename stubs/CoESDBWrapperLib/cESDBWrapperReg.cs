@@ -1,0 +1,50 @@
+// Stand-in for the COM licence and edition library CoESDBWrapperLib (x64 build), which is not in
+// the repo. Its checks stay in force: the version/licence login check and the licensed session
+// count refuse, and the licence date is never given, with the reason in errNumber and
+// errDescription.
+namespace CoESDBWrapperLib_x64
+{
+    public interface cESDBWrapperReg
+    {
+        int errNumber { get; }
+        string errDescription { get; }
+        bool RegVerLogin(string serverIniInfo, string db, string clnVersion, out string serverVersion);
+        string ESAddSession(string sessionInfo);
+        bool D6D7BD26(out int year, out int month, out int day);
+    }
+
+    public class cESDBWrapperRegClass : cESDBWrapperReg
+    {
+        public int errNumber { get; private set; }
+        public string errDescription { get; private set; } = "";
+
+        private void Refuse()
+        {
+            errNumber = -1;
+            errDescription = "CoESDBWrapperLib stand-in: no licence is registered on this machine.";
+        }
+
+        /// <summary>The server's version and licence check at login: refuses.</summary>
+        public bool RegVerLogin(string serverIniInfo, string db, string clnVersion, out string serverVersion)
+        {
+            serverVersion = "";
+            Refuse();
+            return false;
+        }
+
+        /// <summary>Adds a session under the licensed session count: refuses with "".</summary>
+        public string ESAddSession(string sessionInfo)
+        {
+            Refuse();
+            return "";
+        }
+
+        /// <summary>The licence date: never given.</summary>
+        public bool D6D7BD26(out int year, out int month, out int day)
+        {
+            year = month = day = 0;
+            Refuse();
+            return false;
+        }
+    }
+}
