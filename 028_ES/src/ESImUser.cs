@@ -27,9 +27,9 @@ public class ESImUser : BOItem
     /// <returns></returns>
     public bool CheckPwd(string pwdUser) 
     {
-        // ChkPwdEncrypt compares the given value with Pwd_md5 according to ESPwdType. ESPwdType
+        // CheckPwd compares the given value with Pwd_md5 according to ESPwdType. ESPwdType
         // keeps its default unless it is set before the check.
-        return ESUser1.ChkPwdEncrypt(pwdUser, Pwd_md5, ESPwdType);
+        return ESUser1.CheckPwd(pwdUser, Pwd_md5, ESPwdType);
     }
 
     public string ImId = "";

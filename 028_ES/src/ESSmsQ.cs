@@ -343,7 +343,7 @@ public class ESSmsQ : BOSet
             if (string.IsNullOrEmpty(sortName) && sortType == 0)
             {
                 sortName = SqlHelper.AddSquareBrackets(ResourceExternal.LoadResString(55308, "产生时间"), this.st.dbmsType);
-                sortType = (int)CESEnum_OrderType.PostOrder;
+                sortType = (int)CESEnum_OrdType.eOrderByDesc;
             }
         }
         else if (state == CESEnum_SmState.smRecv)
@@ -353,7 +353,7 @@ public class ESSmsQ : BOSet
             if (string.IsNullOrEmpty(sortName) && sortType == 0)
             {
                 sortName = SqlHelper.AddSquareBrackets(ResourceExternal.LoadResString(55211, "接收时间"), this.st.dbmsType);
-                sortType = (int)CESEnum_OrderType.PostOrder;
+                sortType = (int)CESEnum_OrdType.eOrderByDesc;
             }
         }
         else if (state == CESEnum_SmState.smwait)
@@ -364,7 +364,7 @@ public class ESSmsQ : BOSet
             if (string.IsNullOrEmpty(sortName) && sortType == 0)
             {
                 sortName = SqlHelper.AddSquareBrackets(ResourceExternal.LoadResString(55308, "产生时间"), this.st.dbmsType);
-                sortType = (int)CESEnum_OrderType.PostOrder;
+                sortType = (int)CESEnum_OrdType.eOrderByDesc;
             }
         }
 
@@ -374,8 +374,8 @@ public class ESSmsQ : BOSet
         }
 
         sortNameStr = sortName;
-        // PostOrder appends desc. Any other sortType sorts ascending.
-        if (sortType == (int)CESEnum_OrderType.PostOrder)
+        // eOrderByDesc appends desc. Any other sortType sorts ascending.
+        if (sortType == (int)CESEnum_OrdType.eOrderByDesc)
         {
             sortNameStr = sortName + " desc";
         }

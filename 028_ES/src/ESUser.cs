@@ -75,6 +75,9 @@ public class ESUser : BOItem
 
     internal string _pwd { get; set; } = "";
 
+    /// <summary>When the password was last changed (PwdDate).</summary>
+    public DateTime PwdDate { get; set; }
+
     /// <summary>
     /// 用户登录密码的sm3值 - 不允许外部设置值
     /// </summary>
@@ -485,6 +488,12 @@ public class ESUser : BOItem
         this.MailAccountPwd = "";
         this.AccessToken = "";
     }
+    /// <summary>Marks a password set in memory as saved.</summary>
+    internal void ClearModifyState()
+    {
+        pwdOnlyInMemory = false;
+    }
+
     internal override void __n280381b4c8703632d91e387f()
     {
         ExistsInDB = true;
@@ -644,7 +653,7 @@ public class ESUser : BOItem
     /// <returns></returns>
     public bool VerifyPwd(string pwd)
     {
-        return ESUser1.VerifyPwd(pwd, _pwdHash, PwdType);
+        return ESUser1.CheckPwd(pwd, _pwdHash, PwdType);
     }
 
     /// <summary>

@@ -46,6 +46,7 @@ public class ESUser1 : BOItem {
         }
     }
     internal DateTime StampTime;
+    public DateTime PwdDate { get; set; }
     string pwdMd5SM4 = "";
     public string PwdMd5SM4 { get { return this.pwdMd5SM4; } set { this.pwdMd5SM4 = value; } }
     string pwdSM3SM4 = "";

@@ -288,8 +288,8 @@ public class ESUser1Repo : BOSet
         user.Name =  MainTable.GetFldValue<System.String>("UserName", iRowPosition);
         user.DispName = MainTable.GetFldValue<System.String>("DispName", iRowPosition);
         user.Login = MainTable.GetFldValue<System.String>("UserLogin", iRowPosition);
-        user.EncPwd = MainTable.GetFldValue<System.String>("UserPwd", iRowPosition);
-        user.EncPwdType = (CESEnum_PwdType)MainTable.GetFldValue<int>("PwdType", iRowPosition);
+        user.PwdSM3SM4 = MainTable.GetFldValue<System.String>("UserPwd", iRowPosition);
+        user.PwdType = (CESEnum_PwdType)MainTable.GetFldValue<int>("PwdType", iRowPosition);
         // P2 holds the second stored password form. ChgPwd rewrites it together with UserPwd and
         // PwdType.
         user.PwdMd5SM4 = MainTable.GetFldValue<System.String>("P2", iRowPosition);
@@ -395,8 +395,8 @@ public class ESUser1Repo : BOSet
             //修改当前用户的密码，将新密码写入数据库中
             BeginTrans(ref bTransOpen);
             cu.Pwd = newPwd;
-            MainTable.SetFldValue("UserPwd", cu.EncPwd);
-            MainTable.SetFldValue("PwdType", cu.EncPwdType);
+            MainTable.SetFldValue("UserPwd", cu.PwdSM3SM4);
+            MainTable.SetFldValue("PwdType", cu.PwdType);
             MainTable.SetFldValue("P2", cu.PwdMd5SM4);
             // The plainText value state makes PwdDate take the database's system time function as
             // a raw SQL expression instead of a quoted literal. LockDate and the code expiry times
@@ -406,8 +406,8 @@ public class ESUser1Repo : BOSet
             pwdHisTable.SetFldValue("UserId", cu.Id);
             // The history row stores the encoded form the user object produced after cu.Pwd was
             // set. This is why cu.Pwd must be assigned before these values are copied.
-            pwdHisTable.SetFldValue("Pwd", cu.EncPwd);
-            pwdHisTable.SetFldValue("PwdType", cu.EncPwdType);
+            pwdHisTable.SetFldValue("Pwd", cu.PwdSM3SM4);
+            pwdHisTable.SetFldValue("PwdType", cu.PwdType);
             // The main row update and the history insert share one transaction. A failure in
             // either one, or in the audit log, leaves the old password in place through EndTrans
             // in the finally block.
@@ -501,7 +501,7 @@ public class ESUser1Repo : BOSet
                     // passwords that were stored under a different encoding.
                     pwdType = (CESEnum_PwdType)rs.get_fieldsInt((Object)"PwdType");
                     pwd = rs.get_fieldsText("Pwd");
-                    bExists = ESUser1.IsPwdHisExists_(newPwd, pwd, pwdType);
+                    bExists = ESUser1.CheckPwd(newPwd, pwd, pwdType);
                     if (bExists)
                     {
                         SetErr(GetErrMsg(_firstErrorNumber + 27), CESEnum_ErrType.Customed);
@@ -525,7 +525,7 @@ public class ESUser1Repo : BOSet
         try
         {
             MainTable.ClearValues();
-            MainTable.SetFldValue("AccState", (int)Enum_UserState_.eLocked);
+            MainTable.SetFldValue("AccState", (int)CESEnum_UserState.locked);
             MainTable.SetFldValue("LockDate", dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), 0,false,null, Enum_FldValueState.plainText);
             // Passing the login twice makes it both the written value and the update condition.
             // Every row with this login in the current database is locked.
@@ -580,7 +580,7 @@ public class ESUser1Repo : BOSet
             ESSysSettingRepo sysSettingRepo = new ESSysSettingRepo();
             sysSettingRepo.Connect(m_oConnState);
             cESSysSetting sysSetting = (cESSysSetting)sysSettingRepo.GetOption();
-            if (sysSetting.SmsVerifyType != CESEnum_SmsVerifyType.none)
+            if (sysSetting.SmsVerifyType != (int)CESEnum_SmsVerifyType.none)
             {
                 // The exact ordinal comparison runs only when SMS verification is enabled and case
                 // is not ignored. Otherwise the database filter above is the only code match.
@@ -736,7 +736,7 @@ public class ESUser1Repo : BOSet
         try
         {
             SetUserValueFilter_(userId);
-            MainTable.SetFldValue("AccState", (int)Enum_UserState_.eNormal);
+            MainTable.SetFldValue("AccState", (int)CESEnum_UserState.normal);
             // LockDate is written as SQL NULL through the isNull value state. This clears the lock
             // time instead of storing a literal string.
             MainTable.SetFldValue("LockDate", "null", 0, false, null, Enum_FldValueState.isNull);
@@ -822,7 +822,7 @@ public class ESUser1Repo : BOSet
             // block.
             Connect(st, "ESSystem");
             MainTable.ClearValues();
-            MainTable.SetFldValue("AccState", (int)Enum_UserState_.eLocked);
+            MainTable.SetFldValue("AccState", (int)CESEnum_UserState.locked);
             MainTable.SetFldValue("LockDate", dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), 0, false, null, Enum_FldValueState.plainText);
             MainTable.SetFldValue("UserLogin", userLogin, userLogin);
             
@@ -905,7 +905,7 @@ public class ESUser1Repo : BOSet
             // other application databases.
             Connect(st, "ESSystem");
             SetUserValueFilter_(userId);
-            MainTable.SetFldValue("AccState", (int)Enum_UserState_.eNormal);
+            MainTable.SetFldValue("AccState", (int)CESEnum_UserState.normal);
             MainTable.SetFldValue("LockDate", "null", 0, false, null, Enum_FldValueState.isNull);
             
             BeginTrans(ref bTransOpen);

@@ -7,6 +7,7 @@ using System.Threading;
 using System.Xml;
 using System.Diagnostics;
 using CLDBCommon;
+using CoESDBWrapperLib_x64;
 
 using System.Text;
 using System.Security.Cryptography;
@@ -62,7 +63,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                 connApplyInfo.ipAddr = clnIpConnected + (connApplyInfo.ipAddr == "" ? "" : "|" + connApplyInfo.ipAddr);
             }
 
-            Connect(DBHelper.GetConnOnServer(serverIniInfo), "", "", serverIniInfo);
+            Connect(DBHelper.GetConnOnServer(serverIniInfo, ""), "", "", serverIniInfo);
             sesInfojs.dbServer = st.dbServer;
             sesInfojs.dbmsType = st.dbmsType;
             sesInfojs.dbDriverType = st.dbDriverType;            
@@ -70,7 +71,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
 
             int loginAppId = 0;
             string errMsg = "";
-            db = DBHelper._GetLoginDb(connApplyInfo.db, st, out loginAppId,out errMsg);
+            db = DBHelper._GetLoginDb(connApplyInfo.db, st, ref loginAppId, ref errMsg);
             if (string.IsNullOrEmpty(db))
             {
                 ThrowError((int)CESEnum_ErrUserDefine.ErrLoginDbNotExist, connApplyInfo.db);
@@ -172,7 +173,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
             {
                 string strSql = @"select count(1)  from ES_v_User u  where u.UserLogin=? and       (loginCheckType is null or loginCheckType='' or loginCheckType like '%0%') ";
 
-                CESParams par1 = new CESParams();
+                cESParams par1 = new cESParams();
                 par1.SetText(0, "LoginName", connApplyInfo.loginName);
                 IDBAccessor o = DBHelper.CreateDba(tmpConnState);
                 IESRecordset rs= o.ExecQuery(strSql,par1);
@@ -517,7 +518,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
             CESEnum_UserType userType = user.UType;
             string dn = user.LdDn;
             string ldomain = user.Domain;
-            DateTime changePwdDay = user.PwdChgDay;
+            DateTime changePwdDay = user.PwdDate;
 
 
             if (verifyLvl == en.notVerifyPwd)
@@ -535,13 +536,13 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                             {
                                 ///兼容原来的的md5方式加密密码，如网页上新增用户，都打上这个标记
                                 string pwdMd5 = "";
-                                if (String.IsNullOrEmpty(user.hmz))
+                                if (String.IsNullOrEmpty(user.PwdSM3SM4))
                                 {
                                     pwdMd5 = Pubfunc.MD5_Str("");
                                 }
-                                else if (user.hmy == CESEnum_PwdType.IsMD5)
+                                else if (user.PwdType == CESEnum_PwdType.IsMd5)
                                 {
-                                    pwdMd5 = user.hmz;
+                                    pwdMd5 = user.PwdSM3SM4;
                                 }
                                 else
                                 {
@@ -575,20 +576,20 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                             {
                                 
                                 string pwdMd5 = "";
-                                if (String.IsNullOrEmpty(user.hmz))
+                                if (String.IsNullOrEmpty(user.PwdSM3SM4))
                                 {
                                     pwdMd5 = DBHelper.SM3_Str("");
                                 }
                                 else
                                 {
-                                    if (user.hmy != CESEnum_PwdType.IsSM3SM4)
+                                    if (user.PwdType != CESEnum_PwdType.IsSM3SM4)
                                     {
                                         loginErr = CESEnum_LoginErrResult.kLoginPwdTypeIsNotSm3;
                                         SetErr((int)CESEnum_ErrUserDefine.ErrLoginPwdErr);
                                         return false;
                                     }
                                    
-                                        pwdMd5 = DBHelper.DecryptSM4(user.hmz, "-+00 % 8Lo#09");
+                                        pwdMd5 = DBHelper.DecryptSM4(user.PwdSM3SM4, "-+00 % 8Lo#09");
                                     
                                 }
 
@@ -638,7 +639,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                             {
                                 if (!string.IsNullOrEmpty(verCode))
                                 {
-                                    if (!u.VerifyCode(loginName, verCode, out loginErr))
+                                    if (!u.VerifyCode(loginName, verCode, ref loginErr))
                                     {
                                         SetErr(u.ErrNumber);
                                         return false;
@@ -661,7 +662,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                                         }
 
                                         string vercode = "";
-                                        u.SetVerCode(loginName, hp.SmsValidPeriod, out vercode);
+                                        u.SetVerCode(loginName, hp.SmsValidPeriod, ref vercode);
                                         SendVerCode(user.Name, user.Id, phone, vercode, hp.SmsValidPeriod);
 
                                         loginErr = CESEnum_LoginErrResult.kloginNeedVerCode;
@@ -676,7 +677,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                             {
                                 if (!string.IsNullOrEmpty(verCode))
                                 {
-                                    if (!u.VerifyEmailCode(loginName, verCode, out loginErr))
+                                    if (!u.VerifyEmailCode(loginName, verCode, ref loginErr))
                                     {
                                         SetErr(u.ErrNumber);
                                         return false;
@@ -700,7 +701,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
 
                                     
                                         string vercode = "";
-                                        u.SetEmailVerCode(loginName, hp.SmsValidPeriod, out vercode);
+                                        u.SetEmailVerCode(loginName, hp.SmsValidPeriod, ref vercode);
                                    
                                         SendEmailVerCode(user.Name, user.Id, email, vercode, hp.SmsValidPeriod);
 

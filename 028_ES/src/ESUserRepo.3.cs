@@ -41,9 +41,9 @@ public partial class ESUserRepo : BOSet
         boClone.Login = MainTable.GetFldValue<string>("UserLogin", nIndex);
         // The stored password and its type are carried as-is so a save writes back exactly what
         // was read.
-        boClone.m_sOldPwd = MainTable.GetFldValue<string>("UserPwd", nIndex);
-        boClone.m_enumOldPwdType = (CESEnum_PwdType)MainTable.GetFldValue<Int32>("PwdType", nIndex);
-        boClone.m_sPlain2 = MainTable.GetFldValue<string>("P2", nIndex);        
+        boClone._pwdHash = MainTable.GetFldValue<string>("UserPwd", nIndex);
+        boClone.PwdType = (CESEnum_PwdType)MainTable.GetFldValue<Int32>("PwdType", nIndex);
+        boClone._pwd = MainTable.GetFldValue<string>("P2", nIndex);        
         boClone.MobilePhone = MainTable.GetFldValue<string>("MobilePhone", nIndex);        
         boClone.Email = MainTable.GetFldValue<string>("Email", nIndex);
         boClone.PwdDate = MainTable.GetFldValue<DateTime>("PwdDate", nIndex);
@@ -103,9 +103,9 @@ public partial class ESUserRepo : BOSet
         // These old* values locate the existing record on save. SetFldValue is given both the new
         // and old value for UserId, UserName and UserLogin, so a renamed user still updates the
         // same row.
-        boClone.oldId = boClone.Id;
-        boClone.oldName = boClone.Name;
-        boClone.oldLogin = boClone.Login;
+        boClone._originalId = boClone.Id;
+        boClone._originalName = boClone.Name;
+        boClone._originalLogin = boClone.Login;
 
         boClone.LinkId = MainTable.GetFldValue<int>("LinkId", nIndex);
         getOrgId(ref boClone, nIndex);
@@ -451,22 +451,22 @@ public partial class ESUserRepo : BOSet
         // gives "amy@es". The old id is built the same way from oldLogin so ES_ImUser can be
         // matched before the login changes.
         string sImId = boClone.Login + "@" + this.m_oConnState.db;
-        string sOldImId = boClone.oldLogin + "@" + this.m_oConnState.db;
+        string sOldImId = boClone._originalLogin + "@" + this.m_oConnState.db;
 
-        MainTable.SetFldValue("UserId", boClone.Id, boClone.oldId, nIndex);
+        MainTable.SetFldValue("UserId", boClone.Id, boClone._originalId, nIndex);
         MainTable.SetFldValue("UType", boClone.UType, nIndex);//2.2
         MainTable.SetFldValue("BuiltIn", boClone.BuiltIn ? 1 : 0, nIndex);//2.3
         MainTable.SetFldValue("DeptId", boClone.DeptId, nIndex);
         MainTable.SetFldValue("FirstName", boClone.FirstName, nIndex);
         MainTable.SetFldValue("LastName", boClone.LastName, nIndex);
-        MainTable.SetFldValue("UserName", boClone.Name, boClone.oldName, nIndex);
+        MainTable.SetFldValue("UserName", boClone.Name, boClone._originalName, nIndex);
         MainTable.SetFldValue("DispName", boClone.DispName, nIndex);//7.0
-        MainTable.SetFldValue("UserLogin", boClone.Login, boClone.oldLogin, nIndex);
+        MainTable.SetFldValue("UserLogin", boClone.Login, boClone._originalLogin, nIndex);
         // The password is written from the value loaded in getBoClone, together with its type and
         // P2.
-        MainTable.SetFldValue("UserPwd", boClone.m_sOldPwd, nIndex); 
-        MainTable.SetFldValue("PwdType", boClone.m_enumOldPwdType, nIndex);//3.3
-        MainTable.SetFldValue("P2", boClone.m_sPlain2, nIndex);//5.1
+        MainTable.SetFldValue("UserPwd", boClone._pwdHash, nIndex); 
+        MainTable.SetFldValue("PwdType", boClone.PwdType, nIndex);//3.3
+        MainTable.SetFldValue("P2", boClone._pwd, nIndex);//5.1
         MainTable.SetFldValue("MobilePhone", boClone.MobilePhone, nIndex);//3.1
         MainTable.SetFldValue("Email", boClone.Email, nIndex);
         MainTable.SetFldValue("AccState", boClone.AccState, nIndex);
@@ -559,7 +559,7 @@ public partial class ESUserRepo : BOSet
         var tb = this.SubTable("ES_UserMgr");
         // The manager row is always keyed to the user's id, following an id change. Its other
         // fields are only written when bUpdateMgr is set.
-        tb.SetFldValue("UserId", boClone.Id, boClone.oldId, nIndex);
+        tb.SetFldValue("UserId", boClone.Id, boClone._originalId, nIndex);
         if (bUpdateMgr)
         {
             tb.SetFldValue("MgrType", boClone.UserMgr.MgrType, nIndex);//2.2
@@ -573,9 +573,9 @@ public partial class ESUserRepo : BOSet
         // Keyed on the old IM id and old user id, so changing the login rewrites the IM record in
         // place rather than adding a second one.
         tb.SetFldValue("ImId", sImId, sOldImId, nIndex);
-        tb.SetFldValue("ESUserId", boClone.Id, boClone.oldId, nIndex);
-        tb.SetFldValue("Pwd", boClone.m_sOldPwd, nIndex);
-        tb.SetFldValue("PwdType", boClone.m_enumOldPwdType, nIndex);
+        tb.SetFldValue("ESUserId", boClone.Id, boClone._originalId, nIndex);
+        tb.SetFldValue("Pwd", boClone._pwdHash, nIndex);
+        tb.SetFldValue("PwdType", boClone.PwdType, nIndex);
         // AppId is passed as both new and old value, so it is part of the match and is never
         // changed by this save.
         tb.SetFldValue("AppId", this.m_oConnState.loginInfo.appId, this.m_oConnState.loginInfo.appId, nIndex);
@@ -585,16 +585,16 @@ public partial class ESUserRepo : BOSet
         if (bUpdateRight)
         {
             tb = this.SubTable("ES_UserRegInfo");
-            tb.SetFldValue("UserId", boClone.Id, boClone.oldId, nIndex);
+            tb.SetFldValue("UserId", boClone.Id, boClone._originalId, nIndex);
             tb.SetFldValue("RegState", boClone.RegState, nIndex);
             tb.SetFldValue("IsOuter", boClone.IsOuter ? 1 : 0, nIndex);
 
             tb.SetFldValue("RegTime", this.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), nIndex, false, null, Enum_FldValueState.plainText);
             tb.SetFldValue("UserName", boClone.Name, nIndex);
             tb.SetFldValue("UserLogin", boClone.Login, nIndex);
-            tb.SetFldValue("UserPwd", boClone.m_sOldPwd, nIndex);
-            tb.SetFldValue("PwdType", boClone.m_enumOldPwdType, nIndex);
-            tb.SetFldValue("P2", boClone.m_sPlain2, nIndex);
+            tb.SetFldValue("UserPwd", boClone._pwdHash, nIndex);
+            tb.SetFldValue("PwdType", boClone.PwdType, nIndex);
+            tb.SetFldValue("P2", boClone._pwd, nIndex);
             tb.SetFldValue("DeptName", boClone.DeptName, nIndex);
             tb.SetFldValue("MobilePhone", boClone.MobilePhone, nIndex);
             tb.SetFldValue("Email", boClone.Email, nIndex);

@@ -248,7 +248,7 @@ public partial class ESUserRepo : BOSet
             {
                 s = this.MainTable.GetFldText("P2");
             }
-            s = DBHelper.DecryptSM4(s);
+            s = DBHelper.DecryptSM4(s, "");
         }
 
         return pwdMd5 == s;
@@ -300,7 +300,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "AddPwd,AddPwdType") == false)
+            if (this.MainTable.Update2DB(-1, "", "AddPwd,AddPwdType") == false)
             {
                 this.SetErr(this.MainTable.ErrInfo);
                 return false;
@@ -339,7 +339,7 @@ public partial class ESUserRepo : BOSet
         {
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "DeptId") == false)
+            if (this.MainTable.Update2DB(-1, "", "DeptId") == false)
             {
                 this.SetErr(this.MainTable.ErrInfo);
                 this.RollbackTrans();
@@ -579,19 +579,19 @@ public partial class ESUserRepo : BOSet
 
             u.Pwd = newPwd;
 
-            this.MainTable.SetFldValue("UserPwd", u.PwdCipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            this.MainTable.SetFldValue("PwdType", u.PwdCipherType, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            this.MainTable.SetFldValue("P2", u.P2Cipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("UserPwd", u._pwdHash, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("P2", u._pwd, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.MainTable.SetFldValue("PwdDate", this.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), 0, false, null, Enum_FldValueState.plainText, true, false, true);
             this.MainTable.SetFldValue("AccessToken", "", 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             BOTable historyTable = this.SubTable("ES_UserPwdHis");
             historyTable.SetFldValue("UserId", u.Id, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            historyTable.SetFldValue("Pwd", u.PwdCipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            historyTable.SetFldValue("PwdType", u.PwdCipherType, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            historyTable.SetFldValue("Pwd", u._pwdHash, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            historyTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
-            this.MainTable.Update2DB("", "UserPwd,PwdType,P2,PwdDate,AccessToken");
+            this.MainTable.Update2DB(-1, "", "UserPwd,PwdType,P2,PwdDate,AccessToken");
             historyTable.Add2DB("UserId,Pwd,PwdType");
 
 
@@ -611,10 +611,10 @@ public partial class ESUserRepo : BOSet
                 historyTable.ClearValues();
                 historyTable.SetFldValue("ESUserId", u.Id, u.Id, 0, null, Enum_FldValueState.normal, true, false);
                 historyTable.SetFldValue("AppId", this.m_oConnState.loginInfo.appId, this.m_oConnState.loginInfo.appId, 0, null, Enum_FldValueState.normal, true, false);
-                historyTable.SetFldValue("Pwd", u.PwdCipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
-                historyTable.SetFldValue("PwdType", u.PwdCipherType, 0, false, null, Enum_FldValueState.normal, true, false, true);
+                historyTable.SetFldValue("Pwd", u._pwdHash, 0, false, null, Enum_FldValueState.normal, true, false, true);
+                historyTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
-                if (historyTable.Update2DB("ESUserId,AppId", "Pwd,PwdType") == false)
+                if (historyTable.Update2DB(-1, "ESUserId,AppId", "Pwd,PwdType") == false)
                 {
                     throw new ESDBException(historyTable.ErrDescription);
                 }
@@ -745,7 +745,7 @@ public partial class ESUserRepo : BOSet
             t.SetFldValue(colName, colValue, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.BeginTrans(ref bSelfTrans);
-            t.Update2DB("", colName);
+            t.Update2DB(-1, "", colName);
             return this.CommitTrans(ref bSelfTrans);
         }
         catch (Exception ex)
@@ -794,7 +794,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "AccState,LockDate") == false)
+            if (this.MainTable.Update2DB(-1, "", "AccState,LockDate") == false)
             {
                 return false;
             }
@@ -834,7 +834,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "UserPwd,LstLoginTime,P2") == false)
+            if (this.MainTable.Update2DB(-1, "", "UserPwd,LstLoginTime,P2") == false)
             {
                 throw new ESDBException(MainTable.ErrDescription);
             }
@@ -846,7 +846,7 @@ public partial class ESUserRepo : BOSet
             t.SetFldValue("AppId", this.m_oConnState.loginInfo.appId, this.m_oConnState.loginInfo.appId, 0, null, Enum_FldValueState.normal, true, false);
             t.SetFldValue("Pwd", null, 0, false, null, Enum_FldValueState.isNull, true, false, true);
 
-            if (t.Update2DB("ESUserId,AppId", "Pwd") == false)
+            if (t.Update2DB(-1, "ESUserId,AppId", "Pwd") == false)
             {
                 throw new ESDBException(t.ErrDescription);
             }
@@ -888,7 +888,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (t.Update2DB("", "ShowField") == false)
+            if (t.Update2DB(-1, "", "ShowField") == false)
             {
                 this.SetErr(t.ErrInfo);
                 return false;

@@ -250,7 +250,7 @@ public partial class ESUserRepo : BOSet
         ESUser tagUserEx = null;
         for (int i=0;i<MainTable.RecordNum;i++)
         {
-            tagUserEx = GetESUser(i);
+            tagUserEx = getBoClone(i);
             lstEx.Add(tagUserEx.Name, tagUserEx, 0);
         }
 
@@ -407,7 +407,7 @@ public partial class ESUserRepo : BOSet
         ESUser tagUserEx = null;
         for (int i=0;i<MainTable.RecordNum;i++)
         {
-            tagUserEx = GetESUser(i);
+            tagUserEx = getBoClone(i);
             lstEx.Add(tagUserEx.Name, tagUserEx, tagUserEx.Id);
         }
 

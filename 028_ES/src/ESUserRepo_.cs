@@ -245,7 +245,7 @@ public partial class ESUserRepo : BOSet
         {
             BeginTrans(ref bt);
             // 检查用户密码强度
-            if (x.PswdModified && !Dully(x.Pswd, x.Id) )
+            if (x.pwdOnlyInMemory && !Dully(x._pwdString, x.Id) )
             {
                 return false;
             }
@@ -570,7 +570,7 @@ public partial class ESUserRepo : BOSet
                 {
                     oldpwdType = (CESEnum_PwdType)i1.get_fieldsInt("PwdType");
                     oldpwdStr = i1.get_fieldsText("Pwd", "");
-                    isSame = ESUser1.IsSamePwd(pwdNew, oldpwdStr, oldpwdType);
+                    isSame = ESUser1.CheckPwd(pwdNew, oldpwdStr, oldpwdType);
                     if (isSame)
                     {
                         // Reusing a recent password is rejected with message 1127.
@@ -758,7 +758,7 @@ public partial class ESUserRepo : BOSet
             BeginTrans(ref bt);
             // Only point-user authorization scopes hold user ids as comma lists, and each deleted
             // id is removed from them.
-            sql = String.Format("select tId,UserIds from ES_WftAuthScope Where ScopeType = {0}", ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString());
+            sql = String.Format("select tId,UserIds from ES_WftAuthScope Where ScopeType = {0}", ((int)CESEnum_wfScopeType.User).ToString());
             IESRecordset rs = m_oDba.ExecQuery(sql);
             string[] aryDelId;
             string strNew = "";
@@ -791,14 +791,14 @@ public partial class ESUserRepo : BOSet
                         // no users.
                         if (String.IsNullOrEmpty(strNew))
                         {
-                            strSql = String.Format("delete ES_WftAuthScope where tId ={0} and ScopeType = '{1}' ", oldTid, ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString());
-                            DBHelper.InsertData2_d_(m_oDba, "", "", "ES_WftAuthScope", "ES_WftAuthScope", String.Format("tId ={0} and ScopeType = {1}", oldTid, ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString()));
+                            strSql = String.Format("delete ES_WftAuthScope where tId ={0} and ScopeType = '{1}' ", oldTid, ((int)CESEnum_wfScopeType.User).ToString());
+                            DBHelper.InsertData2_d_(m_oDba, "", "", "ES_WftAuthScope", "ES_WftAuthScope", String.Format("tId ={0} and ScopeType = {1}", oldTid, ((int)CESEnum_wfScopeType.User).ToString()));
                         }
                         else
                         {
                             // Single quotes are doubled so the list cannot end the SQL string
                             // literal.
-                            strSql = String.Format("update ES_WftAuthScope set UserIds = '{0}', UpdTime=getdate() where tId = {1} and ScopeType = {2}", strNew.Replace("'", "''"), oldTid, ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString());
+                            strSql = String.Format("update ES_WftAuthScope set UserIds = '{0}', UpdTime=getdate() where tId = {1} and ScopeType = {2}", strNew.Replace("'", "''"), oldTid, ((int)CESEnum_wfScopeType.User).ToString());
                             // MySQL has no getdate(), so the timestamp function is switched to
                             // now().
                             if (m_oDba.DBMSType == DBMSTypes.mySQLDB || m_oDba.DBMSType == DBMSTypes.mySql8DB)

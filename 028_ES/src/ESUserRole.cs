@@ -215,7 +215,7 @@ public class ESUserRoleRepo : BOSet
         {
             ESUserRole ur = xs.Item(i);
             // ClearValues above empties the main table, so record i here matches list item i.
-            MainTable.AddNewRecord(Enum_FldValueFlag.New_);
+            MainTable.AddNewRecord();
             MainTable.SetFldValue("RoleId", ur.RoleId, i, false, null, Enum_FldValueState.normal, true, false);
             MainTable.SetFldValue("UserId", ur.UserId, i, false, null, Enum_FldValueState.normal, true, false);
             MainTable.SetFldValue("DeptScope", ur.DeptScope, i, false, null, Enum_FldValueState.normal, true, false);
@@ -233,7 +233,7 @@ public class ESUserRoleRepo : BOSet
                     int _id;
                     if (int.TryParse(id, out _id))
                     {
-                        int idx = subTab.AddNewRecord(Enum_FldValueFlag.New_);
+                        int idx = subTab.AddNewRecord();
                         subTab.SetFldValue("UserId", ur.UserId, idx, false, null, Enum_FldValueState.normal, true, false);
                         subTab.SetFldValue("RoleId", ur.RoleId, idx, false, null, Enum_FldValueState.normal, true, false);
                         subTab.SetFldValue("DeptScope", ur.DeptScope, idx, false, null, Enum_FldValueState.normal, true, false);

@@ -38,18 +38,18 @@ namespace ESBasic.BO{
         private string dbAppDb = "";
         private static Dictionary<int, string> _dicLoginType = new Dictionary<int, string>
         {
-            {(int)CESEnum_LoginType.EClient, ResourceExternal.LoadResString(55516, "客户端")},
-            {(int)CESEnum_LoginType.Web, ResourceExternal.LoadResString(55517, "网页")},
-            {(int)CESEnum_LoginType.Mobile, ResourceExternal.LoadResString(55518, "旧版移动应用")},
-            {(int)CESEnum_LoginType.QyWxMobile, ResourceExternal.LoadResString(55519, "企业微信")},
-            {(int)CESEnum_LoginType.IOSMobile, ResourceExternal.LoadResString(55520, "IOS")},
-            {(int)CESEnum_LoginType.AndroidMobile, ResourceExternal.LoadResString(55521, "安卓")},
-            {(int)CESEnum_LoginType.WXOffAccount, ResourceExternal.LoadResString(55522, "微信公众号")},
-            {(int)CESEnum_LoginType.DingMobile, ResourceExternal.LoadResString(55523, "钉钉应用")},
-			{(int)CESEnum_LoginType.WXMiniApp, ResourceExternal.LoadResString(55524, "微信小程序")},
-            {(int)CESEnum_LoginType.BI, ResourceExternal.LoadResString(55525, "勤哲BI")},
-			{(int)CESEnum_LoginType.WPSAddinCloud, "WPS Addin" },
-			{(int)CESEnum_LoginType.FeishuMobile, ResourceExternal.LoadResString(55528, "飞书应用")},
+            {(int)CESEnum_LoginType.logPC, ResourceExternal.LoadResString(55516, "客户端")},
+            {(int)CESEnum_LoginType.logESWeb, ResourceExternal.LoadResString(55517, "网页")},
+            {(int)CESEnum_LoginType.logIESWeb, ResourceExternal.LoadResString(55518, "旧版移动应用")},
+            {(int)CESEnum_LoginType.logWx, ResourceExternal.LoadResString(55519, "企业微信")},
+            {(int)CESEnum_LoginType.logIOS, ResourceExternal.LoadResString(55520, "IOS")},
+            {(int)CESEnum_LoginType.logAndroid, ResourceExternal.LoadResString(55521, "安卓")},
+            {(int)CESEnum_LoginType.logWxMp, ResourceExternal.LoadResString(55522, "微信公众号")},
+            {(int)CESEnum_LoginType.logDing, ResourceExternal.LoadResString(55523, "钉钉应用")},
+			{(int)CESEnum_LoginType.logWxMini, ResourceExternal.LoadResString(55524, "微信小程序")},
+            {(int)CESEnum_LoginType.logESBI, ResourceExternal.LoadResString(55525, "勤哲BI")},
+			{(int)CESEnum_LoginType.logWpsJsCln, "WPS Addin" },
+			{(int)CESEnum_LoginType.logFs, ResourceExternal.LoadResString(55528, "飞书应用")},
         };
 
 
@@ -300,7 +300,7 @@ namespace ESBasic.BO{
             {
                 this.MainTable.SetFilter("AppId", appId);
             }
-            bool ok = this.GetList();
+            bool ok = base.GetList();
             if (!ok)
             {
                 return null;
@@ -320,7 +320,7 @@ namespace ESBasic.BO{
                 st.db = sessions[0].Db;
                 var repo = new ESUserRepo();
                 repo.Connect(st);
-                var users = repo.GetList();
+                var users = repo.GetUserInfos(string.Join(",", sessions.Select(s => s.UserId).Distinct()));
 
                 for (int i = 0; i < sessions.Count; i++)
                 {
@@ -362,11 +362,11 @@ namespace ESBasic.BO{
             {
                 this.MainTable.ClearValues();
                 this.MainTable.SetFldValue("SesId", sesId, sesId);
-                this.MainTable.SetFldValue("AgentId", "UserId", enFldValueState: Enum_FldValueState.plainText, ignoreModified: true);
-                this.MainTable.SetFldValue("AgentName", "UserName", enFldValueState: Enum_FldValueState.plainText, ignoreModified: true);
-                this.MainTable.SetFldValue("UserId", clientId, ignoreModified: true);
-                this.MainTable.SetFldValue("UserName", clientName, ignoreModified: true);
-                this.MainTable.SetFldValue("UserLogin", clientLogin, ignoreModified: true);
+                this.MainTable.SetFldValue("AgentId", "UserId", valueState: Enum_FldValueState.plainText);
+                this.MainTable.SetFldValue("AgentName", "UserName", valueState: Enum_FldValueState.plainText);
+                this.MainTable.SetFldValue("UserId", clientId);
+                this.MainTable.SetFldValue("UserName", clientName);
+                this.MainTable.SetFldValue("UserLogin", clientLogin);
 
                 this.BeginTrans(ref isLocalTrans);
                 if (!this.MainTable.Update2DB(-1, "", "AgentId,AgentName,UserId,UserName,UserLogin"))
@@ -415,9 +415,9 @@ namespace ESBasic.BO{
                 this.MainTable.SetFldValue("SesId", sesId, sesId);
                 this.MainTable.SetFldValue("AgentId", null);
                 this.MainTable.SetFldValue("AgentName", null);
-                this.MainTable.SetFldValue("UserId", agUserId, ignoreModified: true);
-                this.MainTable.SetFldValue("UserName", clientName, ignoreModified: true);
-                this.MainTable.SetFldValue("UserLogin", clientLogin, ignoreModified: true);
+                this.MainTable.SetFldValue("UserId", agUserId);
+                this.MainTable.SetFldValue("UserName", clientName);
+                this.MainTable.SetFldValue("UserLogin", clientLogin);
 
                 this.BeginTrans(ref isLocalTrans);
                 if (!this.MainTable.Update2DB(-1, "", "AgentId,AgentName,UserId,UserName,UserLogin"))
@@ -690,7 +690,7 @@ namespace ESBasic.BO{
                     {
                         t0.ClearValuesAndFilter();
                         t0.SetFilterIn("WiId", strWiId);
-                        t0.SetFldValue("state", (int)ESEnum.CESEnum_WorkItemState.NotCheckout);
+                        t0.SetFldValue("state", (int)CESEnum_wiState.wiState_Wait);
                         t0.SetFldValue("checkOutBy", 0);
                         t0.SetFldValue("checkOutByName", "");
                         t0.SetFldValue("checkOutBySesId", "");
@@ -736,7 +736,6 @@ namespace ESBasic.BO{
 
                 #region _LogAction
 
-                this.SetLogDb(this.dbAppDb);
                 int logId = TheBigLabel + 4;
 
                 string[] sess = sesIds.Split(',');

@@ -1,0 +1,74 @@
+// Codes of the user and login columns that the login and user repositories read and write
+// (ES_User.AccState, ES_LoginLog.State, ES_UserRegInfo.RegState and the settings beside them).
+
+/// <summary>ES_User.AccState as the login checks it (the numbers of CESEnum_UserState).</summary>
+public enum CESEnum_UserAccState
+{
+    sNormal = 0,
+    sLocked = 1,
+    sNoUse = 2
+}
+
+/// <summary>ES_User.AccState as the user repository sets it; an account waiting for audit after registering.</summary>
+public enum CESEnum_AccState
+{
+    normal = 0,
+    locked = 1,
+    disable = 2,
+    waitAudit = 3
+}
+
+/// <summary>ES_LoginLog.State.</summary>
+public enum CESEnum_LoginLogState
+{
+    sSucc = 0,
+    sError = 1
+}
+
+/// <summary>A registration's audit state (the numbers of CESEnum_UserRegState).</summary>
+public enum CESEnum_RegisterState
+{
+    none = 0,
+    waiting = 1,
+    passed = 2,
+    audFaile = 3
+}
+
+/// <summary>Flag columns stored as 0/1.</summary>
+public enum Enum_Logic
+{
+    no = 0,
+    yes = 1
+}
+
+/// <summary>CESType_LoginRule.PwdCycle: 0 keeps no password history.</summary>
+public enum CESEnum_PwdCycle
+{
+    none = 0
+}
+
+/// <summary>cESSysSetting.SmsVerifyType: 0 sends no SMS code at login.</summary>
+public enum CESEnum_SmsVerifyType
+{
+    none = 0
+}
+
+/// <summary>Error codes a login returns beside the message ids.</summary>
+public enum CESEnum_ErrCode
+{
+    error = -1,
+    SystemException = -2
+}
+
+/// <summary>Business-object numbers named by a restricting foreign key.</summary>
+public static class ESEnum_BoNo
+{
+    public const int ES_User = 1;
+    public const int ES_Session = 2;
+}
+
+/// <summary>The text template ESSmsSettingRepo.MakeSmsTxt builds: 0 is the verification-code message.</summary>
+public enum CESEnum_SmTxtTempType
+{
+    smTypeIsVerify = 0
+}
