@@ -406,7 +406,7 @@ public partial class ESUserRepo : BOSet
     /// </summary>
     protected override void GetBO_()
     {
-        edi = getBoClone();
+        m_oCurUser = getBoClone();
     }
 
 
@@ -547,13 +547,13 @@ public partial class ESUserRepo : BOSet
                 MainTable.SetFldValue("LockDate", boClone.LockDate, nIndex);
         }
 
-        // Defaults must be copied into Options before setOptionInfo runs, or a reset would save
+        // Defaults must be copied into Options before InitOptionData runs, or a reset would save
         // the user's old options.
         if (resetPwd) setDefaultOption(ref boClone);
 
         // Options are only written on reset or when asked for. Otherwise the ES_UserOption row is
         // left as it is.
-        if (resetPwd || bUpdateOption) setOptionInfo(boClone.Options, boClone.Id, nIndex);
+        if (resetPwd || bUpdateOption) InitOptionData(boClone.Options, boClone.Id, nIndex);
 
         //管理员
         var tb = this.SubTable("ES_UserMgr");
@@ -602,7 +602,7 @@ public partial class ESUserRepo : BOSet
         }
 
         // Runs after every save, whatever flags are set.
-        setAuthInfo(boClone);
+        InitRoleData(boClone);
     }
 
     /// <summary>

@@ -19,7 +19,7 @@ public partial class ESUserRepo : BOSet
             {
                 throw new ESProgException(t.ErrDescription);
             }
-            this.FillRecentOpen(ref u, 0);
+            this.getRecentDgnTmps(ref u, 0);
 
             // 最近新建
             t = SubTable("ES_v_RecentNewCase");
@@ -29,7 +29,7 @@ public partial class ESUserRepo : BOSet
             {
                 throw new ESProgException(t.ErrDescription);
             }
-            this.FillRecentNew(ref u, 0);
+            this.getRecentFillTmps(ref u, 0);
 
             // bar
             t = SubTable("ES_NewRepBar");
@@ -39,7 +39,7 @@ public partial class ESUserRepo : BOSet
             {
                 throw new ESProgException(t.ErrDescription);
             }
-            this.FillNewRepBar(ref u, 0);
+            this.getShortCuts(ref u, 0);
 
             return true;
         }
@@ -564,7 +564,7 @@ public partial class ESUserRepo : BOSet
                 u = GetOne(userLogin, CESEnum_KeyName.esByNo);
             }
 
-            if (this.CheckPwdSystem(newPwd, u.Id) == false)
+            if (this.Dully(newPwd, u.Id) == false)
             {
                 return false;
             }
@@ -665,7 +665,7 @@ public partial class ESUserRepo : BOSet
         }
 
         ESUser u = new ESUser();
-        this.FillOptions(ref u, 0 );
+        this.getOption(ref u, 0 );
         return u.Options;
     }
 
@@ -676,7 +676,7 @@ public partial class ESUserRepo : BOSet
 
         try
         {
-            this.OptionToTable(uo, userId, 0);
+            this.InitOptionData(uo, userId, 0);
             this.BeginTrans(ref bSelfTrans);
 
             BOTable t = this.SubTable("ES_UserOption");
@@ -706,7 +706,7 @@ public partial class ESUserRepo : BOSet
 
         try
         {
-            this.ShortcutsToTable(rtIds, userId);
+            this.InitNewRepBarData(rtIds, userId);
 
             this.BeginTrans(ref bSelfTrans);
 
@@ -912,7 +912,7 @@ public partial class ESUserRepo : BOSet
     {
         this.ClearValues();
 
-        this.UserToMainTable( u, false, false, 0);
+        this.setWithBO(u, false, false, 0);
 
         bool b = this.MainTable.CheckUnique(0, true);
 
@@ -944,7 +944,7 @@ public partial class ESUserRepo : BOSet
         u.SynLogin = home.UiOption.SynLogin;
         u.ExitOnNewLogin = home.UiOption.ExitOnNewLogin;
 
-        if (this.Save(ref u, recFldFlag: false, b2DB: true,dbaTrans: null, oESAddPropSettings: ESAddPropSettings, bCallSPBefore: false ) == false)
+        if (this.Save(ref u) == false)
         {
             return false;
         }

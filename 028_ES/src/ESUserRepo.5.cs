@@ -63,7 +63,7 @@ public partial class ESUserRepo : BOSet
                 strV = "APF" + i.ToString().PadLeft(2, '0');
                 blnIsValidPath = true;
                 objV = p_vt.List[strV];
-                oAPS = p_oAPSettings.dqa(strV);
+                oAPS = p_oAPSettings.Item(strV);
                 if ((oAPS != null) && (oAPS.BaseType == CESEnum_BaseType.esBaseTypePic))
                 {
                     tagPicOrLinkInfo = new CESType_PicOrLinkInfo();
@@ -165,9 +165,9 @@ public partial class ESUserRepo : BOSet
             BeginTrans(ref blnSavePoint);
             foreach (ESUser tagUserEx in p_lstUsers)
             {
-                // A user whose hmn is 0 is saved as new; otherwise SetAddProp still falls back to
+                // A user whose _originalId is 0 is saved as new; otherwise SetAddProp still falls back to
                 // insert when no row exists.
-                SetAddProp(tagUserEx.AddProp, tagUserEx.Id, lstAPSetting, tagUserEx.hmn == 0);
+                SetAddProp(tagUserEx.AddProp, tagUserEx.Id, lstAPSetting, tagUserEx._originalId == 0);
 
             }
             return CommitTrans(ref blnSavePoint);

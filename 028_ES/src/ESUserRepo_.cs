@@ -152,7 +152,7 @@ public partial class ESUserRepo : BOSet
     #region 类初始化、及修改原始数据对象结构
     protected override void SetBO_()
     {
-        format_(m_oCurUser, false, false, 0, false, false);
+        setWithBO(m_oCurUser, false, false, 0, false, false);
     }
     public ESUserRepo()
     {
@@ -291,7 +291,7 @@ public partial class ESUserRepo : BOSet
             // Clears rows left by any earlier load or save so they are not written with this user.
             ClearValues();
             //　设置主要信息
-            format_(x, withRegInfo, withMgr, 0, isNew, false);
+            setWithBO(x, withRegInfo, withMgr, 0, isNew, false);
 
             //正式保存数据库 ---------------------------------------------
             bool s = false;
@@ -299,7 +299,7 @@ public partial class ESUserRepo : BOSet
             {
                 // Extra properties are written before the main row; their failure ends the save
                 // inside the open transaction.
-                s = InitAddProp(x.AddProp, x.Id, addPropSettings, isNew, dba);
+                s = SetAddProp(x.AddProp, x.Id, addPropSettings, isNew, dba);
                 if (!s)
                 {
                     return false;
@@ -359,7 +359,7 @@ public partial class ESUserRepo : BOSet
                 if (m_oDba.db == "ESSystem")
                 {
                     ESSysLogRepo log1 = new ESSysLogRepo();
-                    log1.Connect(m_stConn);
+                    log1.Connect(m_oConnState);
                     log1.Add(new ESLogItem(GetErrMsg(1105), GetErrMsg(1138, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, ""));
 
                 }
@@ -554,7 +554,7 @@ public partial class ESUserRepo : BOSet
             BOTable b1 = SubTable("ES_UserPwdHis");
             if (link)//已与横向角色集团连接过
             {
-                b1.Connect(m_stConn, "ESSystem");
+                b1.Connect(m_oConnState, "ESSystem");
             }
             b1.ClearValuesAndFilter();
             b1.SetFilter("UserId", userId);
@@ -919,7 +919,7 @@ public partial class ESUserRepo : BOSet
                 return null;
             }
             ESUser x = new ESUser();
-            x = oIni_(0, withSysRole, false, withChargeDept, withOption);
+            x = getBoClone(0, withSysRole, false, withChargeDept, withOption);
             if (withUiCustom)
             {
                 RefreshUiCustom(ref x);
@@ -1041,7 +1041,7 @@ public partial class ESUserRepo : BOSet
         bool x = GetOne(false, "", "", true, false);
         if (x)
         {
-            return oIni_(0, false, false, false, false);
+            return getBoClone(0, false, false, false, false);
         }
          return null;
 
@@ -1069,9 +1069,42 @@ public partial class ESUserRepo : BOSet
             throw new ESProgException(x.ErrDescription);
         }
         string r = "";
-        RecentNewCaseJson(ref r, 0);
+        getRecentFillTmps(ref r, 0);
         return r;
 
+    }
+    #endregion
+
+    #region Public--GetAll / UpdateUserState
+    /// <summary>Every user of the database, keyed by lower-case login; null on an error.</summary>
+    public ESUsers GetAll()
+    {
+        ClearValuesAndFilter();
+        if (!GetList(true, false, "", true))
+        {
+            return null;
+        }
+        ESUsers users = new ESUsers();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            ESUser u = getBoClone(i);
+            users.Add(u.Login.ToLower(), u, u.Id);
+        }
+        return users;
+    }
+
+    /// <summary>Sets AccState of the users in the comma list userIds.</summary>
+    public bool UpdateUserState(string userIds, CESEnum_UserState state)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("UserId", userIds);
+        MainTable.SetFldValue("AccState", (int)state);
+        if (!MainTable.UpdateByFilter("AccState"))
+        {
+            SetErr(MainTable.ErrInfo);
+            return false;
+        }
+        return true;
     }
     #endregion
 

@@ -223,7 +223,7 @@ public class FWRepo : BOSet
             {
                 var userRepo = new ESUserRepo();
                 userRepo.Connect(dba);
-                var users = userRepo.GetUserSAMAccounts();
+                var users = userRepo.GetUid2LoginHashTable();
                 SendList(app.Db, dba, users, ref fws, FWSyscode, FWUrl);
                 // Only rows that survived SendList are archived; rows that failed were removed
                 // from the list and stay pending for the next run.
