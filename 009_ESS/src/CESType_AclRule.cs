@@ -11,4 +11,8 @@ public class CESType_AclRule {
     public bool ExcludeAdmin;
     public bool RWHasDesignAuth;
     public bool AdminDesignAll;
+    /// <summary>User id lists (comma-separated) with design, view and API rights on every template.</summary>
+    public string DesignAllUserIds;
+    public string DesignAllViewUserIds;
+    public string DesignAllApiUserIds;
 }

@@ -31,6 +31,7 @@ public class CESType_LoginRule : BOItem
     public bool ChgPwdAtFstLogin;
     //
     public bool ResetPwdBySMS;
+    public bool PwdExpNotLogin;
 
     //================================================================================
     public CESType_LoginRule()

@@ -287,9 +287,9 @@ public class ESGlobalSafeRepo : BOSet
                         // Keeps only existing entries with LinkId 0 and then appends the mapped
                         // ids. For example, local users "5,7" plus mapped "12" gives "5,7,12".
                         // Trim removes the stray comma when either side is empty.
-                        currRule.DesignAllUserIds = (string.Join(",", from u in ur.GetUsersByIds(currRule.DesignAllUserIds) where u.LinkId == 0 select u.Id) + "," + ids1).Trim(',');
-                        currRule.DesignAllViewUserIds = (string.Join(",", from u in ur.GetUsersByIds(currRule.DesignAllViewUserIds) where u.LinkId == 0 select u.Id) + "," + ids2).Trim(',');
-                        currRule.DesignAllApiUserIds = (string.Join(",", from u in ur.GetUsersByIds(currRule.DesignAllApiUserIds) where u.LinkId == 0 select u.Id) + "," + ids3).Trim(',');
+                        currRule.DesignAllUserIds = (string.Join(",", from u in ur.GetUserInfos(currRule.DesignAllUserIds) where u.LinkId == 0 select u.Id) + "," + ids1).Trim(',');
+                        currRule.DesignAllViewUserIds = (string.Join(",", from u in ur.GetUserInfos(currRule.DesignAllViewUserIds) where u.LinkId == 0 select u.Id) + "," + ids2).Trim(',');
+                        currRule.DesignAllApiUserIds = (string.Join(",", from u in ur.GetUserInfos(currRule.DesignAllApiUserIds) where u.LinkId == 0 select u.Id) + "," + ids3).Trim(',');
                         // This recursive call does not sync again, because the connection is no
                         // longer to the system database.
                         this.SetAclRule(currRule);

@@ -592,7 +592,7 @@ public partial class ESUserRepo : BOSet
             historyTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.MainTable.Update2DB(-1, "", "UserPwd,PwdType,P2,PwdDate,AccessToken");
-            historyTable.Add2DB("UserId,Pwd,PwdType");
+            historyTable.Add2DB(-1, "UserId,Pwd,PwdType");
 
 
             if ( u.LinkId > 0 )

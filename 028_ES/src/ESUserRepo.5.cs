@@ -818,7 +818,7 @@ public partial class ESUserRepo : BOSet
             // Passing an empty field list keeps views that cannot be queried with * working.
             oTable.GetList(false, "");//注意有些表不能用*，如userv
 
-            setUser(ref user, 0);
+            loadAuthList(ref user, 0);
             return user;
         }
         catch (Exception ex)
@@ -855,7 +855,7 @@ public partial class ESUserRepo : BOSet
             {
                 tmpRepo = new ESUserRepo();
                 tmpRepo.Connect(m_oConnState, dbs[i], "");
-                users = tmpRepo.GetList("", 0, -1, "", false, "", false, 0, true, true);
+                users = tmpRepo.GetAll();
                 if (users == null)
                 {
                     SetErr(tmpRepo.ErrDescription, CESEnum_ErrType.Customed);
@@ -976,7 +976,7 @@ public partial class ESUserRepo : BOSet
             ESUserRepo tmpRepo;
             tmpRepo = new ESUserRepo();
             tmpRepo.Connect(m_oConnState, strDBs[0], "");
-            users = tmpRepo.GetList("", 0, -1, "", false, "", false, 0, true, true);
+            users = tmpRepo.GetAll();
             if (users == null)
             {
                 SetErr(tmpRepo.ErrDescription, CESEnum_ErrType.Customed);

@@ -792,7 +792,7 @@ public partial class ESUserRepo : BOSet
                         if (String.IsNullOrEmpty(strNew))
                         {
                             strSql = String.Format("delete ES_WftAuthScope where tId ={0} and ScopeType = '{1}' ", oldTid, ((int)CESEnum_wfScopeType.User).ToString());
-                            DBHelper.InsertData2_d_(m_oDba, "", "", "ES_WftAuthScope", "ES_WftAuthScope", String.Format("tId ={0} and ScopeType = {1}", oldTid, ((int)CESEnum_wfScopeType.User).ToString()));
+                            DBHelper.InsertData2_d_(m_oDba, m_oConnState, "", "ES_WftAuthScope", "ES_WftAuthScope", String.Format("tId ={0} and ScopeType = {1}", oldTid, ((int)CESEnum_wfScopeType.User).ToString()), null);
                         }
                         else
                         {
@@ -1091,6 +1091,22 @@ public partial class ESUserRepo : BOSet
             users.Add(u.Login.ToLower(), u, u.Id);
         }
         return users;
+    }
+
+    /// <summary>The ids, in this database, of the users linked to the global users in the comma list linkIds.</summary>
+    public string GetUserIdsInApp(string linkIds)
+    {
+        if (string.IsNullOrEmpty(linkIds))
+        {
+            return "";
+        }
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("LinkId", linkIds);
+        if (!MainTable.GetList(false, "UserId"))
+        {
+            ThrowError(MainTable.ErrInfo);
+        }
+        return MainTable.LinkFldValue("UserId", "");
     }
 
     /// <summary>Sets AccState of the users in the comma list userIds.</summary>
