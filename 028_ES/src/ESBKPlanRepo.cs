@@ -92,9 +92,9 @@ public class ESBKPlanRepo : BOSet
     {
         cESBKPlan s = new cESBKPlan();
         s.TaskId = MainTable.GetFldValue<int>("TaskId", row);
-        // Setting OldTaskId to TaskId and ExistsInDB to true marks the plan as stored, so Save
+        // Setting origTaskId to TaskId and ExistsInDB to true marks the plan as stored, so Save
         // updates it rather than inserting.
-        s.OldTaskId = s.TaskId;
+        s.origTaskId = s.TaskId;
         s.ExistsInDB = true;
         s.Path = MainTable.GetFldValue<string>("Path", row);
         // Flags are stored as integers; any non-zero value reads as true.
@@ -159,7 +159,7 @@ public class ESBKPlanRepo : BOSet
     {
         // The old id is passed as the key value, so the stored row is still found if TaskId
         // changed.
-        MainTable.SetFldValue("TaskId", plan.TaskId, plan.OldTaskId, row);
+        MainTable.SetFldValue("TaskId", plan.TaskId, plan.origTaskId, row);
         MainTable.SetFldValue("Path", plan.Path, row);
         MainTable.SetFldValue("DelOld", plan.DelOld, row);
         MainTable.SetFldValue("DelNum", plan.DelNum, row);
@@ -175,7 +175,7 @@ public class ESBKPlanRepo : BOSet
         DBHelper.GetSysDate(m_oDba, ref sysDate, ref sysTime);
         BOTable taskTable = SubTable("ES_AutoTask");
         // add record of task info
-        taskTable.SetFldValue("TaskId", plan.TaskId, plan.OldTaskId, row);
+        taskTable.SetFldValue("TaskId", plan.TaskId, plan.origTaskId, row);
         taskTable.SetFldValue("TaskName", plan.TaskName, row);
         // TaskType 2 tags the task as a backup plan; CheckUnique filters on it.
         taskTable.SetFldValue("TaskType", 2, row);
@@ -341,9 +341,9 @@ public class ESBKPlanRepo : BOSet
         {
             ClearValuesAndFilter();
             BeginTrans(ref needRollBack);
-            // OldTaskId 0 marks a new plan. ReadPlan sets it to the stored id, so loaded plans go
+            // origTaskId 0 marks a new plan. ReadPlan sets it to the stored id, so loaded plans go
             // through UpdatePlan.
-            if (plan.OldTaskId == 0)
+            if (plan.origTaskId == 0)
             {
                 AddPlan(plan);
             }
@@ -369,7 +369,7 @@ public class ESBKPlanRepo : BOSet
         SetTaskValues(plan);
         SetAppValues(plan);
         if (!Add(true)) { ThrowError(ErrInfo); }
-        plan.ResetOldKey();
+        plan.__n280381b4c8703632d91e387f();
 
         // write log
         ESLogItem logItem = new ESLogItem( ResourceExternal.Name(54511), ResourceExternal.ErrMsg(54513,plan.TaskName), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);

@@ -571,7 +571,7 @@ public class ESImQ : BOSet
                     }
                     else if (rs.get_fieldType(iFld) == ESDataTypes.DateTime)
                     {
-                        sb.Append(rs.get_fields(iFld) + '\t');
+                        sb.Append(rs.get_fields(iFld) + "\t");
                     }
                 }
                 sw.WriteLine(sb.ToString());

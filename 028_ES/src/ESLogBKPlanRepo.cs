@@ -109,7 +109,7 @@ public class ESLogBKPlanRepo : BOSet
         value.TaskId = MainTable.GetFldValue<int>("TaskId", idx);
         // intPreId holds the key as loaded. Save treats 0 as a new plan and any other value as an
         // update of that key.
-        value.intPreId = value.TaskId;
+        value.RecTaskId = value.TaskId;
         value.ExistsInDB = true;//对于从数据库获取的对象，设置如下两个属性
         value.Path = MainTable.GetFldValue<string>("Path", idx);
         // Stored as an int; any nonzero value reads as true.
@@ -173,7 +173,7 @@ public class ESLogBKPlanRepo : BOSet
     {
         // The third argument is the key as loaded, so the row is matched by its previous id even
         // if TaskId has changed.
-        this.MainTable.SetFldValue("TaskId", value.TaskId, value.intPreId);
+        this.MainTable.SetFldValue("TaskId", value.TaskId, value.RecTaskId);
         this.MainTable.SetFldValue("Path", value.Path);
         this.MainTable.SetFldValue("DelOld", value.DelOld == false ? 0 : 1);
         this.MainTable.SetFldValue("DelNum", value.DelNum);
@@ -186,13 +186,13 @@ public class ESLogBKPlanRepo : BOSet
         DateTime dtTime = DateTime.MinValue, dtTime2 = DateTime.MinValue;
         DBHelper.GetSysDate(m_oDba, ref dtTime, ref dtTime2);
         BOTable t = this.SubTable("ES_AutoTask");
-        t.SetFldValue("TaskId", value.TaskId, value.intPreId);
+        t.SetFldValue("TaskId", value.TaskId, value.RecTaskId);
         t.SetFldValue("TaskName", value.TaskName);
-        t.SetFldValue("TaskType", (int)ESEnum_SysAutoTaskType.LogBkPlan);
+        t.SetFldValue("TaskType", (int)CESEnum_AutoTaskType.BackupLog);
         // A new plan has no creation time yet, so the current time is stamped instead.
         if (value.CreTime == DateTime.MinValue)
         {
-            t.SetFldValueCurrentTime("CTime");
+            t.SetFldValueCurrentTime("CTime", 0);
         }
         else
         {
@@ -369,7 +369,7 @@ public class ESLogBKPlanRepo : BOSet
             BeginTrans(ref bInTrans);
 
             // 0 means the plan never came from the database.
-            if (plan.intPreId == 0)//Add
+            if (plan.RecTaskId == 0)//Add
             {
                 this._AddItem(plan);
             }
@@ -405,7 +405,7 @@ public class ESLogBKPlanRepo : BOSet
             this.ThrowError(ErrInfo);
         }
         // Called only after a successful insert, with TaskId already set to the new system id.
-        value.AfterAdd();
+        value.__n280381b4c8703632d91e387f();
         ESLogItem logItem = new ESLogItem(ResourceExternal.Name(54520),
             ResourceExternal.ErrMsg(54521, value.TaskName), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
         mgrSySLog.Add(logItem);
@@ -434,7 +434,7 @@ public class ESLogBKPlanRepo : BOSet
 
             BOTable tableAutoTask = this.SubTable("ES_AutoTask");
             tableAutoTask.SetFilter("TaskName", taskName);
-            tableAutoTask.SetFilter("TaskType", (int)ESEnum_SysAutoTaskType.LogBkPlan);
+            tableAutoTask.SetFilter("TaskType", (int)CESEnum_AutoTaskType.BackupLog);
             // The lookup failing is an error. An empty result is the unique case.
             bool bRet = tableAutoTask.GetOne("taskId");
             if (!bRet)

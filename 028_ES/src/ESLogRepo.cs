@@ -300,7 +300,7 @@ public class ESLogRepo : BOSet
         CLDBCommon.IESRecordset rst_ = null;
         try
         {
-            rst_ = MainTable.GetRs(fldList:"", orderBy:"", fillOldValues:false);
+            rst_ = MainTable.GetRs(select: "", orderBy: "");
             if (rst_ == null)
             {
                 // ThrowError lands in the catch below, so the caller gets false rather than an
@@ -450,7 +450,7 @@ public class ESLogRepo : BOSet
         CLDBCommon.IESRecordset rst_ = null;
         try
         {
-            rst_ = MainTable.GetRs(fldList : "", orderBy : "", maxCount : 0, useDisp : false, fillOldValues : false);
+            rst_ = MainTable.GetRs(select: "", orderBy: "", topN: 0);
             if (rst_ == null)
             {
                 ThrowError(MainTable.ErrInfo);

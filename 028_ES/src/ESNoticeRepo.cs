@@ -37,7 +37,7 @@ public class ESNoticeRepo : BOSet
         // so a later Update targets that row.
         Notice.ExistsInDB = true;
         Notice.Id = MainTable.GetFldValue<string>("Id", recordIndex, false);
-        Notice.Id_0 = Notice.Id;
+        Notice._id_ = Notice.Id;
 
         Notice.AppId = MainTable.GetFldValue<int>("AppId", recordIndex, false);
         Notice.RcId = MainTable.GetFldValue<string>("rcId", recordIndex, false);
@@ -59,7 +59,7 @@ public class ESNoticeRepo : BOSet
         // written.
         ClearValues();
         int recordIndex = 0;
-        MainTable.SetFldValue("Id", Notice.Id, Notice.Id_0, recordIndex, null, Enum_FldValueState.normal, true);
+        MainTable.SetFldValue("Id", Notice.Id, Notice._id_, recordIndex, null, Enum_FldValueState.normal, true);
         MainTable.SetFldValue("AppId", Notice.AppId, recordIndex, false);
         MainTable.SetFldValue("rcId", Notice.RcId, recordIndex, false);
         MainTable.SetFldValue("RtId", Notice.RtId, recordIndex, false);

@@ -70,7 +70,7 @@ public class ESOuterLinkRepo : BOSet
         throw new NotImplementedException();
     }
     /// <summary>
-    /// Builds a link from record i. Id is copied into hnr, which SetByRs passes as the key's stored
+    /// Builds a link from record i. Id is copied into _id, which SetByRs passes as the key's stored
     /// value. The ACL is fetched with a separate query per link.
     /// </summary>
     ESOuterLink AllByRs(int i = 0)
@@ -78,7 +78,7 @@ public class ESOuterLinkRepo : BOSet
         ESOuterLink link = new ESOuterLink();
         link.Id = MainTable.GetFldValue<int>("LinkId", i);
         link.ExistsInDB = true;
-        link.hnr = link.Id;
+        link._id = link.Id;
         link.Name = MainTable.GetFldValue<string>("LinkName", i);
         link.Desc = MainTable.GetFldValue<string>("LinkDesc", i);
         link.Url = MainTable.GetFldValue<string>("Url", i);
@@ -99,12 +99,12 @@ public class ESOuterLinkRepo : BOSet
         return link;
     }
     /// <summary>
-    /// Writes the link into record i. For LinkId, hnr (the key value captured when the row was
+    /// Writes the link into record i. For LinkId, _id (the key value captured when the row was
     /// read) is passed along with Id.
     /// </summary>
     void SetByRs(ESOuterLink link, int i = 0)
     {
-        MainTable.SetFldValue("LinkId", link.Id, link.hnr, i);
+        MainTable.SetFldValue("LinkId", link.Id, link._id, i);
         MainTable.SetFldValue("LinkName", link.Name, i);
         MainTable.SetFldValue("LinkDesc", link.Desc, i);
         MainTable.SetFldValue("Url", link.Url, i);

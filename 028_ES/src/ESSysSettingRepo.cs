@@ -587,7 +587,7 @@ public class ESSysSettingRepo : BOSet
             if (string.IsNullOrEmpty(pwdInDb) && string.IsNullOrEmpty(pwd)) return true;
 
             //解密的
-            pwdInDb = DBHelper.DecryptSM4(pwdInDb);
+            pwdInDb = DBHelper.DecryptSM4(pwdInDb, "");
 
             if ((md5 ? pwd.ToUpper() : DBHelper.SM3_Str(pwd)) != pwdInDb)
             {
@@ -618,7 +618,7 @@ public class ESSysSettingRepo : BOSet
 
             this.ClearValuesAndFilter();
             this.MainTable.SetFldValue("Id", 1, 1);
-            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd)));
+            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd), ""));
             bool b = this.MainTable.Update2DB(-1, "Id", "SysPwd");
             if (!b)
             {
@@ -664,7 +664,7 @@ public class ESSysSettingRepo : BOSet
 
             this.ClearValuesAndFilter();
             this.MainTable.SetFldValue("Id", 1, 1);
-            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd)));
+            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd), ""));
             bool b = this.MainTable.Update2DB(-1, "Id", "SysPwd");
             if (!b)
             {

@@ -183,7 +183,7 @@ public class ESWebApiSettingRepo : BOSet
                 this.MainTable.SetFilter("Enable", 1);
 
             // A failed query gives an empty list, while an exception gives null.
-            if (!this.GetList(true))
+            if (!base.GetList(true))
                 return r;
 
             int i;

@@ -250,14 +250,14 @@ public class FsAppRepository : BOSet
     {
         // Passes the current and original Id so an update can find the row even if Id was changed.
         MainTable.SetFldValue("Id", r.Id, r.Id0);
-        MainTable.SetFldValue("AppId", r.AppId, bValOnly: true);
-        MainTable.SetFldValue("Db", r.Db, bValOnly: true);
-        MainTable.SetFldValue("FsAppId", r.FsAppId, bValOnly: true);
-        MainTable.SetFldValue("FsAppName", r.FsAppName, bValOnly: true);
-        MainTable.SetFldValue("FsAppSecret", r.FsAppSecret, bValOnly: true);
-        MainTable.SetFldValue("Url", r.Url, bValOnly: true);
+        MainTable.SetFldValue("AppId", r.AppId, getOldV: false);
+        MainTable.SetFldValue("Db", r.Db, getOldV: false);
+        MainTable.SetFldValue("FsAppId", r.FsAppId, getOldV: false);
+        MainTable.SetFldValue("FsAppName", r.FsAppName, getOldV: false);
+        MainTable.SetFldValue("FsAppSecret", r.FsAppSecret, getOldV: false);
+        MainTable.SetFldValue("Url", r.Url, getOldV: false);
         // Stored as 1 or 0. On reading, only 1 maps back to true.
-        MainTable.SetFldValue("ScanLogin", r.ScanLogin ? 1 : 0, bValOnly: true);
+        MainTable.SetFldValue("ScanLogin", r.ScanLogin ? 1 : 0, getOldV: false);
     }
 
     /// <summary>

@@ -642,7 +642,7 @@ public class WxMpReplyRepository : BOSet
         {
             string line = it.ReplyContent;
             foreach (var fill in it.Fills)
-                line = line.Replace("{" + fill.Name + "}", rs.fields[fill.Name].ToString());
+                line = line.Replace("{" + fill.Name + "}", rs.get_fields(fill.Name).ToString());
             sb.Append(line + "\n");
             rs.MoveNext();
         }

@@ -55,7 +55,7 @@ namespace CE3Rule
             esm.AppId = MainTable.GetFldValue<int>("AppId", k, false);
             esm.ESUserId = MainTable.GetFldValue<int>("ESUserId", k, false);
             esm.Pwd_md5 = MainTable.GetFldValue<string>("Pwd", k, false);
-            esm.PwdType = (CESEnum_PwdType)MainTable.GetFldValue<int>("PwdType", k, false);
+            esm.ESPwdType = (CESEnum_PwdType)MainTable.GetFldValue<int>("PwdType", k, false);
             return esm;
         }
         /// <summary>

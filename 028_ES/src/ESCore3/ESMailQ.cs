@@ -405,7 +405,7 @@ namespace ESCore3
             mailView.SetFldValue("rcId", mail.RcId);
             mailView.SetFldValue("EmType", mail.EmType);
             // The creation time is set at insert and is not taken from mail.CreTime.
-            mailView.SetFldValueCurrentTime("CreTime");
+            mailView.SetFldValueCurrentTime("CreTime", 0);
             mailView.SetFldValue("MailTo", mail.MailTo);
             mailView.SetFldValue("EmSubject", mail.Subject);
             mailView.SetFldValue("EmBody", mail.Body);
@@ -915,7 +915,7 @@ namespace ESCore3
                             this.MainTable.SetFldValue("State", 2, 0, false, null, Enum_FldValueState.normal, true, false);
                             this.MainTable.SetFldValue("SendResult", subjectCon, 0, false, null, Enum_FldValueState.normal, true, false);
                         }
-                        this.MainTable.SetFldValueCurrentTime("SendTime");
+                        this.MainTable.SetFldValueCurrentTime("SendTime", 0);
                         this.MainTable.Update2DB(-1, "EmId", "State,SendResult,SendTime");
                         // Attachment rows are kept for failed mails, so a resend can rebuild the
                         // files.

@@ -183,7 +183,7 @@ namespace Galriro
             }
             if (MainTable.RecordNum == 0)
             {
-                SetErr(enumErr.not_found);
+                SetErr((int)enumErr.not_found);
                 return null;
             }
 

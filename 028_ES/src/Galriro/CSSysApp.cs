@@ -162,7 +162,7 @@ namespace Galriro
             }
             if (MainTable.RecordNum == 0)
             {
-                SetErr(enumErr.not_found);
+                SetErr((int)enumErr.not_found);
                 return null;
             }
             GetBO_();
@@ -304,7 +304,7 @@ namespace Galriro
 
             // Sorted by Level, then OrdNum, with the column names bracketed for the current
             // engine.
-            bool b = GetList(true, false, ("Level" + "," + "OrdNum").AddSquareBrackets(',', DBMSType2));
+            bool b = GetList(true, false, SqlHelper.AddSquareBrackets("Level" + "," + "OrdNum", ',', DBMSType2));
 
             if (!b)
             {
@@ -387,7 +387,7 @@ namespace Galriro
 
             if (!b)
             {
-                SetErr(enumErr.duplicate);
+                SetErr((int)enumErr.duplicate);
             }
 
             return b;
