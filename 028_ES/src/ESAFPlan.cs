@@ -327,7 +327,7 @@ public class ESAFPlanRepo : ESAutoTaskRepo
             int taskId = plan.Id;
             // The task's existing schedule entries are removed first, so only the newly computed
             // next run remains.
-            DelScheByTaskId(taskId);
+            _RemoveQueue(taskId);
             DateTime dt = GetLastPTime(taskId);
             dt = plan.Schedule.GetNextTime(dt);
             // If the next time computed from the last run is already past, it is recomputed from

@@ -47,7 +47,7 @@ public class ESAgentSetRepo : BOSet
     {
         ESAgentSet x = new ESAgentSet();
         x.ClientID = MainTable.GetFldValue<int>("UserId", iIndex);
-        x.fullId = x.ClientID;
+        x.OldClientID = x.ClientID;
         x.style = MainTable.GetFldValue<int>("RevokeStyle", iIndex);
         x.BeginTime = MainTable.GetFldValue<DateTime>("BeginTime", iIndex);
         x.DueTime = MainTable.GetFldValue<DateTime>("DueTime", iIndex);
@@ -58,7 +58,7 @@ public class ESAgentSetRepo : BOSet
         var tbl = SubTable("ES_AgentUser");
         for (int i = 0; i < tbl.RecordNum; i++)
         {
-            x.addRange(tbl.GetFldValue<int>("AgentUserId", i), tbl.GetFldValue<int>("TmpScope", i), tbl.GetFldValue<string>("TmpIds", i));
+            x.AddAgentDetail(tbl.GetFldValue<int>("AgentUserId", i), tbl.GetFldValue<int>("TmpScope", i), tbl.GetFldValue<string>("TmpIds", i));
         }
         return x;
     }

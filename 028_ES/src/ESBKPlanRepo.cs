@@ -649,7 +649,7 @@ public class ESBKPlanRepo : BOSet
         // JoinTrans puts the task repository's delete and insert into this repository's
         // transaction, so they commit or roll back with the plan.
         ESAutoTaskRepo taskRepo = new ESAutoTaskRepo(); taskRepo.Connect(m_oDba); taskRepo.JoinTrans(this);
-        taskRepo.DeleteWaitingSche(taskId);
+        taskRepo._RemoveQueue(taskId);
         DateTime nextTime = plan.GetNextTime(DateTime.Now);
         if (!taskRepo.NewSche(taskId, nextTime)) ThrowError(taskRepo.ErrInfo);
     }

@@ -136,7 +136,7 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
         {
             ClearFilter();
             BeginTrans(ref tp_);
-            RefreshSche(id);
+            _RemoveQueue(id);
             MainTable.SetFilter("TaskId", id);
             if (!Delete())
                 return false;
@@ -358,7 +358,7 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
         rule.FilterCond = filter;
         // The SQL text itself is not used. An empty result means failure; only rule.Rela is merged
         // into rela.
-        string sql = rule.SelectSQL(m_oConnState, tableMapping, colsMapping, false);
+        string sql = rule.GetSpecXml(m_oConnState, tableMapping, colsMapping, false);
         if (string.IsNullOrEmpty(sql))
             ThrowError(rule.ErrInfo);
         Pubfunc.f_mergeSet(rule.Rela.RelaDataTables, ref rela.RelaDataTables, ',');
@@ -427,7 +427,7 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
     {
         try
         {
-            RefreshSche(plan.Id);
+            _RemoveQueue(plan.Id);
             DateTime lastTime = GetLastPTime(plan.Id);
             DateTime next = plan.Schedule.GetNextTime(lastTime);
             // A next time already in the past is recomputed from now. For example, a next time of

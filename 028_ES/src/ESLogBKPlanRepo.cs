@@ -841,7 +841,7 @@ public class ESLogBKPlanRepo : BOSet
         // commit or roll back with the plan save.
         repoAT.JoinTrans(this as BaseDBOperator);
         // The existing trigger is suspended before the new next time is added.
-        repoAT._suspendTriggerSch(TaskId);
+        repoAT._RemoveQueue(TaskId);
         DateTime dtNextTime = schedule.GetNextTime(DateTime.Now);
         if (!repoAT.NewSche(TaskId, dtNextTime))
         {

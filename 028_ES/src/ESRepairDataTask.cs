@@ -233,7 +233,7 @@ public class ESRepairDataTaskRepo : ESAutoTaskRepo
             this.ClearFilter();
             this.BeginTrans(ref checkAuth);
 
-            this.blh(id);
+            this._RemoveQueue(id);
 
             this.MainTable.SetFilter("TaskId", id, "=");
             if (this.Delete(true, true, true) == false)
@@ -289,7 +289,7 @@ public class ESRepairDataTaskRepo : ESAutoTaskRepo
                 return (false);
             }
 
-            this.blg(x);
+            this._InitQueue(x);
 
             // action log
             this.LogAction(isNew ? 87503 : 87504, this.GetErrMsg(isNew ? 87505 : 87506, x.Name), (CESEnum_AppNo)this.st.loginInfo.appNo, CESEnum_LogType.UserOperation);
@@ -316,7 +316,7 @@ public class ESRepairDataTaskRepo : ESAutoTaskRepo
     {
         try
         {
-            this.blh(plan.Id);
+            this._RemoveQueue(plan.Id);
             DateTime lastTime = this.GetLastPTime(plan.Id);
 
             DateTime nextTime = plan.Schedule.GetNextTime(lastTime);

@@ -253,7 +253,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
             this.ClearFilter();
             this.BeginTrans(ref checkAuth);
 
-            this.blh(id);
+            this._RemoveQueue(id);
 
             this.MainTable.SetFilter("TaskId", id, "=");
             if (this.Delete(true, true, true) == false)
@@ -445,7 +445,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
                 return (false);
             }
 
-            this.blg(x);
+            this._InitQueue(x);
 
             // 儲存每個報表的條件組合
             for (int i = 0; i < x.Steps.Count; i++)
@@ -509,7 +509,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
         cRuleSelectRcId arc = new cRuleSelectRcId();
         arc.RtId = step.RtId;
         arc.FilterCond = step.CondExp;
-        string realSpec = arc.ayz(this.m_oConnState, otherTableName, otherFldName);
+        string realSpec = arc.GetSpecXml(this.m_oConnState, otherTableName, otherFldName);
         if (string.IsNullOrEmpty(realSpec))
         {
             this.ThrowError(arc.ErrInfo);
@@ -648,7 +648,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
     {
         try
         {
-            this.blh(plan.Id);
+            this._RemoveQueue(plan.Id);
             DateTime lastTime = this.GetLastPTime(plan.Id);
 
             DateTime nextTime = plan.Schedule.GetNextTime(lastTime);

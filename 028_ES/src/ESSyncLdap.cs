@@ -166,7 +166,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
 
             // The schedules and the task row are removed in one transaction.
             this.BeginTrans(ref beginTrans);
-            DeleteSchedulesOfTask(taskId);
+            _RemoveQueue(taskId);
             this.MainTable.SetFilter("TaskId", taskId);
             if (!this.Delete(true, true, true))
             {
@@ -217,7 +217,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
             }
 
             // The schedule is written in the same transaction as the task row.
-            Save2TaskSchedule(x);
+            _InitQueue(x);
 
             return base.CommitTrans(ref beginTrans);
 
