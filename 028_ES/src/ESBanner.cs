@@ -14,6 +14,9 @@ public class cESBannerItem : BOItem {
     internal int FilterFldId_0 = 0;
     public string FilterFldName = "";
 
+    public int No = 0;
+    internal int No_0 = 0;
+
     internal int ClassId_0 = 0;
     internal int BannerId__0 = 0;
     internal int BannerId__1 = 0;

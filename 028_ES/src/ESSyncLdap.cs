@@ -240,7 +240,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
     {
         try
         {
-            DeleteSchedulesOfTask(x.Id);
+            _RemoveQueue(x.Id);
             DateTime lastTime = GetLastPTime(x.Id);
             DateTime theTime = x.Schedule.GetNextTime(lastTime);
             // If the next time computed from the last run is already past, the next time after now

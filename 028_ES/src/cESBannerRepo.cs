@@ -99,14 +99,13 @@ public class cESBannerRepo : cBORepo
         if (uInst.BuiltIn && uInst.BuiltInId <= 6)
         {
             {
-                var withBlock = ResourceExternal;
                 // If the stored name matches the resource text in any of the three cultures, the
                 // user has not renamed the banner. It is then replaced with the text for the
                 // current culture. A name that matches none of them is kept as the user typed it.
                 foreach (string cul in new string[] {"en-us", "zh-cn", "zh-tw" })
                 {
                   
-                    string nameInResource = withBlock.GetString($@"R{22400 + uInst.BuiltInId}", CultureInfo.GetCultureInfo(cul));
+                    string nameInResource = ResourceExternal.LoadResString($@"R{22400 + uInst.BuiltInId}", CultureInfo.GetCultureInfo(cul));
                     if (nameInResource == uInst.BannerName)
                     {
                         blnChangeBannerName = false;
@@ -155,8 +154,8 @@ public class cESBannerRepo : cBORepo
         uInst.FilterFldName = oTable.GetFldValue<string>("FilterFldName", nRow);
         uInst.No_0 = oTable.GetFldValue<int>("No", nRow);
         uInst.No = uInst.No_0;
-        uInst.BannerId_0 = oTable.GetFldValue<int>("BannerId", nRow);
-        uInst.BannerId = uInst.BannerId_0;
+        uInst.BannerId__0 = oTable.GetFldValue<int>("BannerId", nRow);
+        uInst.BannerId__1 = uInst.BannerId__0;
 
         return uInst;
     }
@@ -202,9 +201,9 @@ public class cESBannerRepo : cBORepo
         int nRow = 0)
     {
         var _with19 = SubTable("ES_BannerItem");
-        // The three-argument form also supplies the original key values, BannerId_0 and No_0. The
+        // The three-argument form also supplies the original key values, BannerId__0 and No_0. The
         // update uses these to match the stored row.
-        _with19.SetFldValue("BannerId", Bid, sofa.BannerId_0, nRow);
+        _with19.SetFldValue("BannerId", Bid, sofa.BannerId__0, nRow);
 
         _with19.SetFldValue("No", sofa.No, sofa.No_0, nRow);
         _with19.SetFldValue("ObjName", sofa.ObjName, nRow);
@@ -348,7 +347,7 @@ public class cESBannerRepo : cBORepo
             return false;
         }
         // The id is only known after the insert, so it is copied back into the banner here.
-        banner.AssignBannerId();
+        banner.__n280381b4c8703632d91e387f();
         return true;
     }
     /// <summary>
@@ -398,7 +397,7 @@ public class cESBannerRepo : cBORepo
         // never trips over its own row.
         if (banner.BaseObj.Name != banner.BaseObj.Name_0)
         {
-            if (!MainTable.SameObjInDB("ObjType,ObjName", 0)) { SetErr(MainTable.ErrInfo); return false;}
+            if (!MainTable.CheckKeyUnique("ObjType,ObjName", 0)) { SetErr(MainTable.ErrInfo); return false;}
         }
         if (!Update(true,"", false,""))
         {
@@ -992,4 +991,12 @@ public class cESBannerRepo : cBORepo
     }
 
     #endregion 
+}
+
+/// <summary>Built-in banners beyond CESEnum_BannerBuiltInId that the feature level hides.</summary>
+public enum Enum_BannerBuiltIn
+{
+    Workbench = 8,
+    RpaPub = 9,
+    RpaTask = 10
 }
