@@ -609,9 +609,9 @@ public class ESWebApiRepo : BOSet
 
         // Rows continue from i, so system fields never overwrite the data-field rows written
         // before them.
-        for (int i2 = 0; i2 < tab.ddi.Count; i2++)
+        for (int i2 = 0; i2 < tab.SysFlds.Count; i2++)
         {
-            ESWebApiFld fld = tab.ddi.Item(i2);
+            ESWebApiFld fld = tab.SysFlds.Item(i2);
             btFld.SetFldValue("FldId", fld.FldId, fld.FldId, i + i2);
             btFld.SetFldValue("DtId", tab.DtId, tab.DtId, i + i2);
             btFld.SetFldValue("FldName", fld.FldName, i + i2);
@@ -953,7 +953,7 @@ public class ESWebApiRepo : BOSet
             BeginTrans(ref bResult);
 
             //如果数据也都删了，重建
-            if (x.ddy())
+            if (x.IsDataChanged())
             {
                 if (!Delete(x.Id, false, false))
                 {
@@ -1040,7 +1040,7 @@ public class ESWebApiRepo : BOSet
         rtRet.JoinTrans(this);
 
         // The writer rules tied to this API are loaded inside the current transaction.
-        var rets = rtRet.bbr(api.Id);
+        var rets = rtRet.GetRefRules(api.Id);
 
         if (rets == null)
         {
@@ -1067,7 +1067,7 @@ public class ESWebApiRepo : BOSet
             {
                 // Request fields are matched by their API field ID, so a renamed field is still
                 // found. Only fields whose name differs from FldName_0 mark the rule for update.
-                fld = api.ddx(wt.WebApiApiFIdDest);
+                fld = api.FindRequestFld(wt.WebApiApiFIdDest);
                 if (fld != null && fld.FldName != fld.FldName_0)
                 {
                     wt.WebApiFldName = fld.FldName;
@@ -1094,7 +1094,7 @@ public class ESWebApiRepo : BOSet
 
             // The reader rules are updated the same way as the writer rules above, using
             // FillMannerReq.
-            var rrs = rrRet.bbc(api.Id);
+            var rrs = rrRet.GetRefRules(api.Id);
 
             if (rrs == null)
             {
@@ -1114,7 +1114,7 @@ public class ESWebApiRepo : BOSet
 
                 foreach (CESType_RuleFillApi_Req wt in rr.FillMannerReq)
                 {
-                    fld = api.ddx(wt.WebApiApiFIdDest);
+                    fld = api.FindRequestFld(wt.WebApiApiFIdDest);
                     if (fld != null && fld.FldName != fld.FldName_0)
                     {
                         wt.WebApiFldName = fld.FldName;
@@ -1145,15 +1145,15 @@ public class ESWebApiRepo : BOSet
                     sFldNameche = "";
                     sFldIdcc = "";
 
-                    foreach (ESWebApiFld fld in tab.Flds)
+                    foreach (ESWebApiFld respFld in tab.Flds)
                     {
-                        if (fld.FldName != fld.FldName_0)
+                        if (respFld.FldName != respFld.FldName_0)
                         {
                             // Renames are collected as "old:new" pairs and their field IDs in the
                             // same order. For example, a→b with FldId 7 and c→d with FldId 9 give
                             // "a:b,c:d" and "7,9".
-                            Pubfunc.f_appItemToList(fld.FldName_0 + ":" + fld.FldName, ref sFldNameche,",",false);
-                            Pubfunc.f_appItemToList(fld.FldId.ToString(), ref sFldIdcc, ",", false);
+                            Pubfunc.f_appItemToList(respFld.FldName_0 + ":" + respFld.FldName, ref sFldNameche,",",false);
+                            Pubfunc.f_appItemToList(respFld.FldId.ToString(), ref sFldIdcc, ",", false);
 
                         }
                     }
@@ -1248,7 +1248,7 @@ public class ESWebApiRepo : BOSet
 
             // System fields are created fresh for each tab, with newly reserved field IDs, so
             // WriteDataTable can list them after the data fields.
-            x.ddi = CreateSysFlds();
+            x.SysFlds = CreateSysFlds();
 
             WriteDataTable(x, 0);
 
@@ -1331,11 +1331,11 @@ public class ESWebApiRepo : BOSet
                 ThrowError(bt1.ErrInfo);
             }
 
-            // Only fields whose hlx flag is set have their physical column altered. The other
+            // Only fields whose IsChanged flag is set have their physical column altered. The other
             // fields change metadata only.
             foreach (ESWebApiFld fld in x.Flds)
             {
-                if (fld.hlx)
+                if (fld.IsChanged)
                 {
                     // Column changes name the table by TabName_0 because the table still has its
                     // old name until the rename below. The rename must stay last.
@@ -1721,7 +1721,7 @@ public class ESWebApiRepo : BOSet
                 continue;
             }
 
-            bCheck = t.oe("TabName", i, false, 0);
+            bCheck = t.CheckKeyUnique("TabName", i, false, 0);
 
             if (!bCheck)
             {
@@ -1962,7 +1962,7 @@ public class ESWebApiRepo : BOSet
             XmlElement eleWebApis = xmlDoc.CreateElement("WebApis");
             foreach (ESWebApi webapi in webapis)
             {
-                eleWebApis.AppendChild(webapi.dee(xmlDoc));
+                eleWebApis.AppendChild(webapi.ToXmlNode(xmlDoc));
             }
 
             // Every API becomes one child of a single WebApis element, and only that element's XML
@@ -2016,7 +2016,7 @@ public class ESWebApiRepo : BOSet
                 wapiclassRet.Connect(this.m_oConnState);
                 // The class id is looked up from ClassFullName through a separate repo with its
                 // own connection.
-                api.ClassId = wapiclassRet.dfq(api.ClassFullName);
+                api.ClassId = wapiclassRet.BATH_Import_(api.ClassFullName);
             }
 
             // Both ReqTabs and ResTabs child elements are expected. A missing one ends in the
@@ -2525,7 +2525,7 @@ public class ESWebApiRepo : BOSet
     private void gc_Rebuildata(ESWebApiTab tab, IDBAccessor dba)
     {
         var bt = new BOTable();
-        bt = tab.ddj();
+        bt = tab.ToBOTable();
         bt.Connect(dba);
         // Create is called with true for each tab.
         if (!bt.Create(true))
@@ -2546,7 +2546,7 @@ public class ESWebApiRepo : BOSet
         BOTable bt = SubTable("ES_WebApiLog");
         IESRecordset rs = new IESRecordset();
         string ss = "LogId,OpTime,UserName,AppName,WebApiName,StateDesc,AgentName,LoginTypeDesc,Computer,Ip";
-        ss = bt.FldNames(BOSet.EnumFldPrefix.None, true, false, false, false, ss, true, false, false, false, false, true);
+        ss = bt.FldNames(EnumFldPrefix.none, true, false, false, false, ss, true, false, false, false, false, true);
 
         bt.ClearValuesAndFilter();
         // The log is sorted by operation time, newest first, using the field's display name in

@@ -161,6 +161,9 @@ public class ESWebApiTab
 
     public int DtId;
     public ESWebApiFlds Flds = new ESWebApiFlds();
+    /// <summary>The system fields written after the data fields when the tab's data table is saved.</summary>
+    internal ESWebApiFlds SysFlds = new ESWebApiFlds();
+    public DateTime UpdTime;
 
     internal ESWebApiFlds OldFlds = new ESWebApiFlds();
     public ESWebApiTab()

@@ -174,11 +174,11 @@ namespace Fenritia.Common.Tools
         {
             cESApplication app = new cESApplication();
             app.AppId = MainTable.GetFldValue<int>("AppId", index);
-            app.OrigAppId = app.AppId;
+            app._IdBeforeChange = app.AppId;
             app.AppName = MainTable.GetFldValue<string>("AppName", index);
-            app.OrigAppName = app.AppName;
+            app._AppNameBeforeChange = app.AppName;
             app.Alias = MainTable.GetFldValue<string>("Alias", index);
-            app.OrigAlias = app.Alias;
+            app._AliasBeforeChange = app.Alias;
             app.Db = MainTable.GetFldValue<string>("Db", index);
             app.DbPath = MainTable.GetFldValue<string>("DbPath", index);
             app.CreTime = MainTable.GetFldValue<DateTime>("CreTime", index);
@@ -220,9 +220,9 @@ namespace Fenritia.Common.Tools
         {
             // AppId and Alias are written with their original values too. This lets the table
             // layer tell a changed key from an unchanged one.
-            MainTable.SetFldValue("AppId", app.AppId, app.OrigAppId, index, null);
+            MainTable.SetFldValue("AppId", app.AppId, app._IdBeforeChange, index, null);
             MainTable.SetFldValue("AppName", app.AppName, index, false, null);
-            MainTable.SetFldValue("Alias", app.Alias, app.OrigAlias, index, null);
+            MainTable.SetFldValue("Alias", app.Alias, app._AliasBeforeChange, index, null);
             MainTable.SetFldValue("Db", app.Db, index, false, null);
             MainTable.SetFldValue("DbPath", app.DbPath, index, false, null);
             // DateTime.MinValue means the creation time was never set, so the current time is
@@ -494,7 +494,7 @@ namespace Fenritia.Common.Tools
                 BeginTrans(ref isTrans);
                 for (int i = 0; i < apps.Count; i++)
                 {
-                    MainTable.SetFldValue("AppId", apps[i].AppId, apps[i].OrigAppId, i, null);
+                    MainTable.SetFldValue("AppId", apps[i].AppId, apps[i]._IdBeforeChange, i, null);
                     MainTable.SetFldValue("MaxUn", apps[i].MaxUn, i);
                 }
 
@@ -679,7 +679,7 @@ namespace Fenritia.Common.Tools
                     }
 
 
-                    ESLogItem item = new ESLogItem(ResourceExternal.Name("6609", "创建应用系统"), ResourceExternal.ErrMsg("6610", "应用系统 @ 创建完毕", app.Db)
+                    ESLogItem item = new ESLogItem(ResourceExternal.LoadResString("6609", "创建应用系统"), ResourceExternal.ErrMsg("6610", "应用系统 @ 创建完毕", app.Db)
                     , CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                     r1 = this.sysLogRepo.Add(item);
                     if (r1 == false)
@@ -722,7 +722,7 @@ namespace Fenritia.Common.Tools
                 // before commit, so the inserted row is not committed.
                 if (DBHelper.isExisted(dba, app.Db) == false)
                 {
-                    SetErr(ResourceExternal.LoadResString("6642", "数据库 @ 不是有效的Excel Server数据库", app.Db),CESEnum_ErrType.Customed,"");
+                    SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("6642", "数据库 @ 不是有效的Excel Server数据库"), app.Db),CESEnum_ErrType.Customed,"");
                     return false;
                 }
 
@@ -736,7 +736,7 @@ namespace Fenritia.Common.Tools
                 {
                     return false;
                 }
-                ESLogItem item = new ESLogItem(ResourceExternal.Name("6609", "创建应用系统"), ResourceExternal.ErrMsg("6610", "应用系统 @ 创建完毕", app.Db)
+                ESLogItem item = new ESLogItem(ResourceExternal.LoadResString("6609", "创建应用系统"), ResourceExternal.ErrMsg("6610", "应用系统 @ 创建完毕", app.Db)
                 , CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                 r1 = this.sysLogRepo.Add(item);
                 if (r1 == false)
@@ -784,7 +784,7 @@ namespace Fenritia.Common.Tools
             BOTable tbl = new BOTable();
             tbl.JoinTrans(this.m_oDba);
             tbl.SetTableName("ES_GlobalSafe", "", "", "", pDB);
-            tbl.AddField("Id", CLDBCommon.ESDataTypes.edtNumber, GetDisplayName(Enum_DispName.ES_HomeInfo_Id),pIsPK:true);
+            tbl.AddField("Id", CLDBCommon.ESDataTypes.edtNumber, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), isPk: true);
             tbl.AddField("TmpProtectPwd", CLDBCommon.ESDataTypes.edtString, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500);
             var guid = Pubfunc.RandomString(10);
             var newDateTime = new DateTime(year, month, day);
@@ -1188,7 +1188,7 @@ namespace Fenritia.Common.Tools
                 BeginTrans(ref isTrans);
                 if (string.IsNullOrEmpty(app.AppName) || string.IsNullOrEmpty(app.Db) || string.IsNullOrEmpty(app.DbPath) || string.IsNullOrEmpty(bakFile))
                 {
-                    SetErr(ResourceExternal.Name("6602", "由于系统参数错误，不能完成规定的功能"), CESEnum_ErrType.Customed, "");
+                    SetErr(ResourceExternal.LoadResString("6602", "由于系统参数错误，不能完成规定的功能"), CESEnum_ErrType.Customed, "");
                     return false;
                 }
 
@@ -1222,7 +1222,7 @@ namespace Fenritia.Common.Tools
                     ThrowError(this.dbManager.ErrInfo);
                 }
 
-                ESLogItem item = new ESLogItem(ResourceExternal.Name("6613", "导入应用系统"), ResourceExternal.ErrMsg("6614", "导入应用系统 @ 成功", app.AppName),
+                ESLogItem item = new ESLogItem(ResourceExternal.LoadResString("6613", "导入应用系统"), ResourceExternal.ErrMsg("6614", "导入应用系统 @ 成功", app.AppName),
                 CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                 r1 = this.sysLogRepo.Add(item);
                 if (r1 == false)
@@ -1290,7 +1290,7 @@ namespace Fenritia.Common.Tools
             {
                 ClearValuesAndFilter();
                 BeginTrans(ref isTrans);
-                MainTable.SetFldValue("AppId", app.AppId, app.OrigAppId);
+                MainTable.SetFldValue("AppId", app.AppId, app._IdBeforeChange);
                 MainTable.SetFldValue("AppName", app.AppName);
                 MainTable.SetFldValue("MultiPwd", app.MultiPwd ? 1 : 0);
                 MainTable.SetFldValue("Icon", "", 0, false, app.Icon, Enum_FldValueState.normal, true, false, true);
@@ -1338,7 +1338,7 @@ namespace Fenritia.Common.Tools
                     return false;
                 }
 
-                ESLogItem item = new ESLogItem(ResourceExternal.Name("6619", "重命名应用系统"), ResourceExternal.ErrMsg("6620", "应用系统重命名为 @",appName)
+                ESLogItem item = new ESLogItem(ResourceExternal.LoadResString("6619", "重命名应用系统"), ResourceExternal.ErrMsg("6620", "应用系统重命名为 @",appName)
                 , CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                 r1 = this.sysLogRepo.Add(item);
                 if (r1 == false)
@@ -1369,8 +1369,8 @@ namespace Fenritia.Common.Tools
             try
             {
                 ClearValuesAndFilter();
-                MainTable.SetFldValue("AppName", app.AppName, app.OrigAppName);
-                MainTable.SetFldValue("Alias", app.Alias, app.OrigAlias);
+                MainTable.SetFldValue("AppName", app.AppName, app._AppNameBeforeChange);
+                MainTable.SetFldValue("Alias", app.Alias, app._AliasBeforeChange);
                 if (!MainTable.CheckUnique())
                 {
                     msg = MainTable.ErrDescription;
@@ -1405,7 +1405,7 @@ namespace Fenritia.Common.Tools
                 {
                     ThrowError(this.dbManager.ErrInfo);
                 }
-                ESLogItem item = new ESLogItem(ResourceExternal.Name("6615", "备份应用系统"), ResourceExternal.ErrMsg("6616", "应用系统 @ 备份成功", db)
+                ESLogItem item = new ESLogItem(ResourceExternal.LoadResString("6615", "备份应用系统"), ResourceExternal.ErrMsg("6616", "应用系统 @ 备份成功", db)
                  , CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                 var r1 = this.sysLogRepo.Add(item);
                 if (r1 == false)
@@ -1490,7 +1490,7 @@ namespace Fenritia.Common.Tools
            
            RestoreAutoTasks(db);
 
-            ESLogItem item = new ESLogItem(ResourceExternal.Name("6617", "恢复应用系统"), ResourceExternal.ErrMsg("6618", "应用系统 @ 恢复成功", db)
+            ESLogItem item = new ESLogItem(ResourceExternal.LoadResString("6617", "恢复应用系统"), ResourceExternal.ErrMsg("6618", "应用系统 @ 恢复成功", db)
                  , CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
             this.sysLogRepo.Add(item);
 
