@@ -42,7 +42,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 	protected override void Init_()
 	{
 		base.Init_();
-		AddSubTable("ES_DelStep", "", "", "", cesVars: true, BOSet.Enum_SaveAction.add_upd, BOSet.Enum_RelaType.One2Many, "", "TaskId,StepNo");
+		AddSubTable("ES_DelStep", "", "", "", getIt: true, BOSet.Enum_SaveAction.add_upd, BOSet.Enum_RelaType.One2Many, "", "TaskId,StepNo");
 		AddFldInSub("ES_DelStep", "TaskId", CLDBCommon.ESDataTypes.eInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true);
 		AddFldInSub("ES_DelStep", "StepNo", CLDBCommon.ESDataTypes.eInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true);
 		AddFldInSub("ES_DelStep", "RtId", CLDBCommon.ESDataTypes.eString, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 20);
@@ -75,7 +75,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 		CESType_DelStep step = null;
 		for (int i = 0; i < bOTable.RecordNum; i++)
 		{
-			if (eSDelTask.Id == bOTable.GetFldValue<int>("TaskId", i, fromDB: false))
+			if (eSDelTask.Id == bOTable.GetFldValue<int>("TaskId", i, oldValue: false))
 			{
 				step = ReadStep(i);
 				eSDelTask.Steps.Add(step);
@@ -89,12 +89,12 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 		BOTable bOTable = SubTable("ES_DelStep");
 		return new CESType_DelStep
 		{
-			cjs = bOTable.GetFldValue<int>("TaskId", index, fromDB: false),
-			StepNo = bOTable.GetFldValue<int>("StepNo", index, fromDB: false),
-			RtId = bOTable.GetFldValue<string>("RtId", index, fromDB: false),
-			HasCond = bOTable.GetFldValue<int>("HasCond", index, fromDB: false) != 0,
-			CondExp = bOTable.GetFldValue<string>("CondExp", index, fromDB: false),
-			CondSpec = bOTable.GetFldValue<string>("CondSpec", index, fromDB: false)
+			TaskId = bOTable.GetFldValue<int>("TaskId", index, oldValue: false),
+			StepNo = bOTable.GetFldValue<int>("StepNo", index, oldValue: false),
+			RtId = bOTable.GetFldValue<string>("RtId", index, oldValue: false),
+			HasCond = bOTable.GetFldValue<int>("HasCond", index, oldValue: false) != 0,
+			CondExp = bOTable.GetFldValue<string>("CondExp", index, oldValue: false),
+			CondSpec = bOTable.GetFldValue<string>("CondSpec", index, oldValue: false)
 		};
 	}
 
@@ -111,11 +111,11 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 			bOTable.SetFldValue("TaskId", task.Id, task.Id_0, i);
 			// Steps are renumbered from 1 in list order, so any StepNo held by the caller is
 			// ignored.
-			bOTable.SetFldValue("StepNo", i + 1, i, bOldValue: false);
-			bOTable.SetFldValue("RtId", cESType_DelStep.RtId, i, bOldValue: false);
-			bOTable.SetFldValue("HasCond", cESType_DelStep.HasCond ? 1 : 0, i, bOldValue: false);
-			bOTable.SetFldValue("CondExp", cESType_DelStep.CondExp, i, bOldValue: false);
-			bOTable.SetFldValue("CondSpec", cESType_DelStep.CondSpec, i, bOldValue: false);
+			bOTable.SetFldValue("StepNo", i + 1, i, fromDB: false);
+			bOTable.SetFldValue("RtId", cESType_DelStep.RtId, i, fromDB: false);
+			bOTable.SetFldValue("HasCond", cESType_DelStep.HasCond ? 1 : 0, i, fromDB: false);
+			bOTable.SetFldValue("CondExp", cESType_DelStep.CondExp, i, fromDB: false);
+			bOTable.SetFldValue("CondSpec", cESType_DelStep.CondSpec, i, fromDB: false);
 		}
 	}
 
@@ -154,7 +154,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 		{
 			ClearFilter();
 			BeginTrans(ref inTrans);
-			blh(id);
+			_RemoveQueue(id);
 			MainTable.SetFilter("TaskId", id);
 			if (!Delete(true, true, true))
 			{
@@ -228,7 +228,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 				bOTable.ClearFilter();
 				bOTable.SetFilter("RtId", rtId);
 				bOTable.SetFilterIn("TaskId", tVal);
-				if (!bOTable.Delete(bWhole: true))
+				if (!bOTable.Delete(true))
 				{
 					ThrowError(bOTable.ErrInfo);
 				}
@@ -297,7 +297,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 			{
 				return false;
 			}
-			blg(x);
+			_InitQueue(x);
 			for (int j = 0; j < x.Steps.Count; j++)
 			{
 				cESType_DelStep = x.Steps[j];
@@ -335,7 +335,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 		cRuleSelectRcId cRuleSelectRcId = new cRuleSelectRcId();
 		cRuleSelectRcId.RtId = step.RtId;
 		cRuleSelectRcId.FilterCond = step.CondExp;
-		string text = cRuleSelectRcId.ayz(m_oConnState, oldName, newName);
+		string text = cRuleSelectRcId.GetSpecXml(m_oConnState, oldName, newName);
 		if (string.IsNullOrEmpty(text))
 		{
 			ThrowError(cRuleSelectRcId.ErrInfo);
@@ -384,8 +384,8 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 				cESType_DelStep = ReadStep(j);
 				cESType_RuleRelation = new ESType_RuleRelation();
 				ParseStepCond(ref cESType_DelStep, ref cESType_RuleRelation, oldName, newName);
-				bOTable.SetFldValue("CondExp", cESType_DelStep.CondExp, j, bOldValue: false);
-				bOTable.SetFldValue("CondSpec", cESType_DelStep.CondSpec, j, bOldValue: false);
+				bOTable.SetFldValue("CondExp", cESType_DelStep.CondExp, j, fromDB: false);
+				bOTable.SetFldValue("CondSpec", cESType_DelStep.CondSpec, j, fromDB: false);
 			}
 			bOTable.Update2DB(-1, "", "CondExp,CondSpec");
 			return CommitTrans(ref inTrans);
@@ -445,7 +445,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 	{
 		try
 		{
-			blh(plan.Id);
+			_RemoveQueue(plan.Id);
 			DateTime lastPTime = GetLastPTime(plan.Id);
 			DateTime nextTime = plan.Schedule.GetNextTime(lastPTime);
 			// A schedule whose next run has already passed restarts from now rather than firing
@@ -481,12 +481,12 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 		{
 			cRuleAgent cRuleAgent = new cRuleAgent();
 			cRuleAgent.Connect(m_oConnState);
-			cRuleAgent.InitForApp(rtId, 0, "", "", "", null, null, bNotSaveP4Pkey: true);
+			cRuleAgent.InitForApp(rtId, 0, "", "", "", null, null);
 			CLDBCommon.cESParams ESParams = new CLDBCommon.cESParams();
 			bool flag2 = false;
 			if (!string.IsNullOrEmpty(condSpec))
 			{
-				cRuleAgent.akj(condSpec, ref pSql, ref ESParams, bNamedPara: false, bForInsert: false, bLogForSearch: true);
+				cRuleAgent.akj(condSpec, ref pSql, ref ESParams, false, false, true);
 				pSql = SqlHelper.MakeSql(pSql, ESParams, m_oConnState.dbmsType, "");
 			}
 			string text = "";
@@ -720,7 +720,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 				// "..".
 				pSql = pSql.Replace("ESSystem..", "ESSystem.");
 			}
-			DBHelper.SetCol(ref ESParams, "appId", m_oConnState.loginInfo.appId, CLDBCommon.ESDataTypes.eInt, bOldValue: false, null, bOut: false);
+			DBHelper.SetCol(ref ESParams, "appId", m_oConnState.loginInfo.appId, CLDBCommon.ESDataTypes.eInt, false, null, false);
 			m_oDba.ExecSql(ref pSql, ESParams);
 		}
 		catch (Exception ex)
@@ -751,7 +751,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 		MainTable.SetFldValue("TaskId", x.Id, x.Id_0);
 		MainTable.SetFldValue("TaskName", x.Name, x.Name_0);
 		MainTable.SetFldValue("TaskType", (int)x.TaskType, (int)x.TaskType);
-		bool flag = MainTable.CheckUnique(0, bMSO: false);
+		bool flag = MainTable.CheckUnique(0, false);
 		if (!flag)
 		{
 			msg = MainTable.ErrDescription;
@@ -763,7 +763,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 	{
 		ClearValuesAndFilter();
 		MainTable.SetFilter("TaskType", 4);
-		if (!GetList(bCalcPkey: true))
+		if (!GetList(true))
 		{
 			return null;
 		}
@@ -790,7 +790,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 			{
 				ThrowError(MainTable.ErrInfo);
 			}
-			int fldValue = MainTable.GetFldValue<int>("TaskId", 0, fromDB: false);
+			int fldValue = MainTable.GetFldValue<int>("TaskId", 0, oldValue: false);
 			ClearValuesAndFilter();
 			MainTable.SetFilter("TaskId", fldValue);
 			if (!GetOne())

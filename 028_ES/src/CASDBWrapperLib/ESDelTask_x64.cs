@@ -10,6 +10,7 @@ namespace CASDBWrapperLib
         public string CondSpec = "";
         public string RtId = "";
         public int StepNo;
+        internal int TaskId;
         internal int _rRow = 0;
     }
 
