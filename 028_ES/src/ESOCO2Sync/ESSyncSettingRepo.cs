@@ -162,7 +162,7 @@ namespace ESOCO2Sync
                 if (s.DistServerId == t.GetFldValue<int>("DistServerId", r))
                 {
                     s.DistServer.DistServerId = t.GetFldValue<int>("DistServerId", r);
-                    s.DistServer.DistServerId_0 = s.DistServer.DistServerId;
+                    s.DistServer.m_distServerIdNow = s.DistServer.DistServerId;
                     s.DistServer.DistServerName = t.GetFldValue<string>("DistServerName", r);
                     s.DistServer.DistServerIp = t.GetFldValue<string>("DistServerIp", r);
                     s.DistServer.DistServerPort = t.GetFldValue<int>("DistServerPort", r);
@@ -177,7 +177,7 @@ namespace ESOCO2Sync
         {
             BOTable t = this.SubTable("ES_DistServer");
             s.DistServerId = t.GetFldValue<int>("DistServerId", r);
-            s.DistServerId_0 = s.DistServerId;
+            s.m_distServerIdNow = s.DistServerId;
             s.DistServerName = t.GetFldValue<string>("DistServerName", r);
             s.DistServerIp = t.GetFldValue<string>("DistServerIp", r);
             s.DistServerPort = t.GetFldValue<int>("DistServerPort", r);
@@ -697,7 +697,7 @@ namespace ESOCO2Sync
         {
             string s = "";
 
-            s = f.GetActuSpec(st, oldTableNames, oldFldNames);
+            s = f.GetSpecXml(st, oldTableNames, oldFldNames);
             if (string.IsNullOrEmpty(s))
             {
                 ThrowError(f.ErrInfo);
@@ -1471,7 +1471,7 @@ namespace ESOCO2Sync
             BOTable t = this.SubTable("ES_SyncSche");
             t.ClearFilter();
             t.SetFilter("SyncId", syncId);
-            t.SetFilter("State", (int)CESEnum_SyncScheState.Pending);
+            t.SetFilter("State", (int)CESEnum_SyncScheState.Unexec);
             ret = t.Delete();
             if (!ret)
             {
@@ -1547,7 +1547,7 @@ namespace ESOCO2Sync
             {
                 BOTable t = this.SubTable("ES_SyncSche");
                 t.ClearValuesAndFilter();
-                t.SetFilter("State", (int)CESEnum_SyncScheState.Pending);
+                t.SetFilter("State", (int)CESEnum_SyncScheState.Unexec);
                 t.SetFilter("PTime", DateTime.Now, "<=");
                 if (!t.GetList())
                 {
@@ -1580,7 +1580,7 @@ namespace ESOCO2Sync
                 BOTable t = this.SubTable("ES_SyncSche");
                 t.ClearValuesAndFilter();
                 t.SetFilter("SyncId", syncId);
-                t.SetFilter("State", (int)CESEnum_SyncScheState.Succeeded);
+                t.SetFilter("State", (int)CESEnum_SyncScheState.Succ);
                 if (!t.GetList(false, "ETime", "ETime desc", false, 1))
                 {
                     this.SetErr(t.ErrInfo);
@@ -2302,7 +2302,7 @@ namespace ESOCO2Sync
                 }
                 foreach (ESDBTable tab in tabs)
                 {
-                    dbRepo.AddOrRemoveWiTable(tab, 1, dba);
+                    dbRepo.CreateSpecialTable(tab, 1, dba);
                 }
             }
         }
@@ -2332,7 +2332,7 @@ namespace ESOCO2Sync
                 }
                 foreach (ESDBTable tab in tabs)
                 {
-                    dbRepo.AddOrRemoveWiTable(tab, 2, dba);
+                    dbRepo.CreateSpecialTable(tab, 2, dba);
                 }
             }
         }
@@ -2400,7 +2400,7 @@ namespace ESOCO2Sync
                         tabName = tab.Name;
                         tabDic.Add(fldId, tab);
                     }
-                    DBHelper.DropFld(dba, tabName, fldName);
+                    DBHelper.DropFlds(dba, tabName, fldName);
                 }
             }
             // 后更新表名
@@ -2435,9 +2435,9 @@ namespace ESOCO2Sync
                         if (!DBHelper.TableExists(dba, tab.Name))
                         {
                             Pubfunc.f_appItemToList(fldId.ToString(), ref excId);
-                            tabRepo.AddOrRemoveWiTable(tab, 0, dba);
-                            tabRepo.AddOrRemoveWiTable(tab, 2, dba);
-                            ESRtTables ess = rtTabRepo.GetByTable(tabName);
+                            tabRepo.CreateSpecialTable(tab, 0, dba);
+                            tabRepo.CreateSpecialTable(tab, 2, dba);
+                            ESRtTables ess = rtTabRepo.GetRtts_(tabName);
                             if (ess == null)
                             {
                                 this.ThrowError(rtTabRepo.ErrInfo);
@@ -2446,7 +2446,7 @@ namespace ESOCO2Sync
                             {
                                 if (wfRepo.HasWorkflow(esrt.RtId))
                                 {
-                                    tabRepo.AddOrRemoveWiTable(tab, 1, dba);
+                                    tabRepo.CreateSpecialTable(tab, 1, dba);
                                     break;
                                 }
                             }
@@ -2513,9 +2513,9 @@ namespace ESOCO2Sync
                     }
                     else if (!oldFld.IsVirtual && fld.IsVirtual) // 由实转虚
                     {
-                        DBHelper.DropFld(dba, tab.Name, oldFld.Name);
-                        DBHelper.DropFld(dba, tab.Name + "_bak", oldFld.Name);
-                        DBHelper.DropFld(dba, tab.Name + "_wi", oldFld.Name);
+                        DBHelper.DropFlds(dba, tab.Name, oldFld.Name);
+                        DBHelper.DropFlds(dba, tab.Name + "_bak", oldFld.Name);
+                        DBHelper.DropFlds(dba, tab.Name + "_wi", oldFld.Name);
                     }
                     else
                     {

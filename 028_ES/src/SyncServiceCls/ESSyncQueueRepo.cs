@@ -827,7 +827,7 @@ namespace SyncServiceCls
                         newNode(filesNode, "File",
                             new Dictionary<string, string>() { 
                                 { "no",oneNo},
-                                { "picOrLink",((int)ePicOrLink.ePicOrLink_Pic).ToString()},
+                                { "picOrLink",((int)CESEnum_PicOrLink.ePic).ToString()},
                                 { "fileName",Pubfunc.GetPureFileName(pics[oneNo],ref guid)}
                             });
                     }
@@ -836,7 +836,7 @@ namespace SyncServiceCls
                         newNode(filesNode, "File", 
                             new Dictionary<string, string>() { 
                                 { "no",oneNo},
-                                { "picOrLink",((int)ePicOrLink.ePicOrLink_Link).ToString()},
+                                { "picOrLink",((int)CESEnum_PicOrLink.eLink).ToString()},
                                 { "fileName",Pubfunc.GetPureFileName(links[oneNo],ref guid)}
                             });
                     }
@@ -948,7 +948,7 @@ namespace SyncServiceCls
                         }
                         checkNfs();
                         string hdsIp=s.DistServer.DistServerIp;
-                        string hdsPort=s.DistServer.DistServerPort;
+                        int hdsPort=s.DistServer.DistServerPort;
                         string hdsUserId=s.DistServer.WinLogin;
                         string hdsUserPwd=s.DistServer.WinPwd;
 

@@ -6,6 +6,8 @@ namespace ES.Business
     public class ESSubscribeScope : BOItem
     {
         internal int m_completeFinished;
+        /// <summary>The id as loaded, the key a save updates.</summary>
+        internal int SsId_0;
         int m_ssId;
         /// <summary>
         /// 订阅范围id
