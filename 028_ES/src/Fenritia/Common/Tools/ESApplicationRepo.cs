@@ -249,7 +249,7 @@ namespace Fenritia.Common.Tools
             this.dataSourceRepo.Connect(st);
             this.sysSettingRepo.Connect(st);
             string wkDir = DBHelper.GetKKWkDir(st);
-            MainTable.WkDir = wkDir;
+            MainTable.SourceFilePath = wkDir;
         }
         public cESApplications GetList(string orderBy = "")
         {
@@ -720,7 +720,7 @@ namespace Fenritia.Common.Tools
                 }
                 // This check runs after InsertApp. If the database is missing, the method returns
                 // before commit, so the inserted row is not committed.
-                if (DBHelper.isExisted(dba, app.Db) == false)
+                if (this.dbManager.CheckDbExists(app.Db) == false)
                 {
                     SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("6642", "数据库 @ 不是有效的Excel Server数据库"), app.Db),CESEnum_ErrType.Customed,"");
                     return false;
