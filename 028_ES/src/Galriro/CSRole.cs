@@ -231,14 +231,14 @@ namespace Galriro
             // stand.
             if (id == 0)
             {
-                b = Delete(false, Sub1Only: true);
+                b = Delete(false);
             }
             else
             {
                 MainTable.ClearFilter();
                 MainTable.SetFilter("GId", id);
 
-                b = Delete(true, Sub1Only: true);
+                b = Delete(true);
             }
 
 

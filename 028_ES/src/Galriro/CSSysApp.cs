@@ -285,7 +285,7 @@ namespace Galriro
             {
                 this.MainTable.ClearFilter();
                 this.MainTable.SetFilter("ClassId", id);
-                bool b = Delete(SaveAgentAlso_Sub: true);
+                bool b = Delete(true);
 
                 return b;
 
