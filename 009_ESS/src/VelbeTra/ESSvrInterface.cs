@@ -73,7 +73,12 @@ namespace VelbeTra
       // Clears the last error so ErrNumber reflects only this call.
       m_err.Reset();
       ESUserConnSvr1Repo login = new ESUserConnSvr1Repo();
-			bool result = login.LoginOnServer(loginInfo, clnIpConnected,
+      // The server's database settings, read from server.ini as Start reads them, in the form
+      // LoginOnServer takes (DBHelper.GetConnOnServer); the session records this machine's name.
+      CESTypeConnState svr = DBHelper.GetConnBeforeLogin("localhost", 7777, "ESSystem");
+      string serverIniInfo = string.Join("||~||", svr.dbServer, svr.dbPort, (int)svr.dbmsType, svr.uid, svr.pwd,
+        svr.db, svr.dtcHost, (int)svr.dbDriverType);
+			bool result = login.LoginOnServer(loginInfo, clnIpConnected, Environment.MachineName, serverIniInfo,
 				out sesId, out sesInfo, out delSessions);
 			if (!result) m_err.SetError(login.ErrInfo);
 			return result;

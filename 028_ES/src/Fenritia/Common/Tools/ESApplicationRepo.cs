@@ -1274,9 +1274,9 @@ namespace Fenritia.Common.Tools
                 return false;
             }
 
-            // The application object is logged in only after both the row and, if requested, the
-            // database exist.
-            pApp.Login("");
+            // The application object is marked as stored only after both the row and, if requested,
+            // the database exist.
+            pApp.__n280381b4c8703632d91e387f();
             return true;
         }
 
