@@ -58,7 +58,7 @@ public class ESAgentSetRepo : BOSet
         var tbl = SubTable("ES_AgentUser");
         for (int i = 0; i < tbl.RecordNum; i++)
         {
-            x.AddAgentDetail(tbl.GetFldValue<int>("AgentUserId", i), tbl.GetFldValue<int>("TmpScope", i), tbl.GetFldValue<string>("TmpIds", i));
+            x.addRange(tbl.GetFldValue<int>("AgentUserId", i), tbl.GetFldValue<int>("TmpScope", i), tbl.GetFldValue<string>("TmpIds", i));
         }
         return x;
     }

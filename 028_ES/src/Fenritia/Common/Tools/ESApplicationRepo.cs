@@ -720,7 +720,7 @@ namespace Fenritia.Common.Tools
                 }
                 // This check runs after InsertApp. If the database is missing, the method returns
                 // before commit, so the inserted row is not committed.
-                if (this.dbManager.CheckDbExists(app.Db) == false)
+                if (DBHelper.IsESdb(dba, app.Db) == false)
                 {
                     SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("6642", "数据库 @ 不是有效的Excel Server数据库"), app.Db),CESEnum_ErrType.Customed,"");
                     return false;
