@@ -364,7 +364,7 @@ public partial class ESUserRepo : BOSet
         // strFin stays empty for a return type not listed, which leaves the field list starting
         // with a comma.
         string strFieldList = strFin + ",fpTemplate1,fpTemplate2";
-        if (!this.GetFldlist(false, blnJoinOnTb,
+        if (!this.__GetMtable(false, blnJoinOnTb,
             false, false, "", strFieldList))
         {
             return false;
