@@ -642,7 +642,7 @@ public class ESWebApiRepo : BOSet
     }
     #endregion
 
-    private dk _otherData = new dk();
+    private ESDataRef _otherData = new ESDataRef();
 
     public ESWebApiRepo() : base()
     {
