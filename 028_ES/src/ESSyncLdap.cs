@@ -92,7 +92,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
     #endregion
 
     /// <summary>
-    /// Looks for an Ldap task first, then an LdifUpdate task. If neither exists, it returns a new
+    /// Looks for an Ldap task first, then an LdapNotUpdateDept task. If neither exists, it returns a new
     /// unsaved item, so null only signals a failed query.
     /// </summary>
     public ESSyncLdap GetOne()
@@ -109,7 +109,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
         {
             this.ClearValuesAndFilter();
 
-            this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdifUpdate);
+            this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdapNotUpdateDept);
             if (!this.GetOne(false))
             {
                 return null;
@@ -138,7 +138,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
 
         this.ClearValuesAndFilter();
 
-        this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdifUpdate);
+        this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdapNotUpdateDept);
         if (!this.GetList(true))
         {
             return null;
@@ -424,7 +424,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
                     u1.LdDn = sDN;
                     u1.Name = GetNewUserName(dispName, sLogin.ToLower(), users);
                     u1.Login = sLogin;
-                    // The department is set only for the Ldap task type. LdifUpdate keeps the
+                    // The department is set only for the Ldap task type. LdapNotUpdateDept keeps the
                     // local department.
                     if (esLdapSync.TaskType == CESEnum_AutoTaskType.Ldap)
                     {
