@@ -855,7 +855,7 @@ public partial class ESUserRepo : BOSet
             {
                 tmpRepo = new ESUserRepo();
                 tmpRepo.Connect(m_oConnState, dbs[i], "");
-                users = tmpRepo.GetAll();
+                users = tmpRepo.GetAll(true);
                 if (users == null)
                 {
                     SetErr(tmpRepo.ErrDescription, CESEnum_ErrType.Customed);
@@ -976,7 +976,7 @@ public partial class ESUserRepo : BOSet
             ESUserRepo tmpRepo;
             tmpRepo = new ESUserRepo();
             tmpRepo.Connect(m_oConnState, strDBs[0], "");
-            users = tmpRepo.GetAll();
+            users = tmpRepo.GetAll(true);
             if (users == null)
             {
                 SetErr(tmpRepo.ErrDescription, CESEnum_ErrType.Customed);

@@ -1076,8 +1076,8 @@ public partial class ESUserRepo : BOSet
     #endregion
 
     #region Public--GetAll / UpdateUserState
-    /// <summary>Every user of the database, keyed by lower-case login; null on an error.</summary>
-    public ESUsers GetAll()
+    /// <summary>Every user of the database, keyed by lower-case login (by name when byName); null on an error.</summary>
+    public ESUsers GetAll(bool byName = false)
     {
         ClearValuesAndFilter();
         if (!GetList(true, false, "", true))
@@ -1088,7 +1088,7 @@ public partial class ESUserRepo : BOSet
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
             ESUser u = getBoClone(i);
-            users.Add(u.Login.ToLower(), u, u.Id);
+            users.Add(byName ? u.Name : u.Login.ToLower(), u, u.Id);
         }
         return users;
     }
