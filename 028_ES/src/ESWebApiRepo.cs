@@ -1166,7 +1166,7 @@ public class ESWebApiRepo : BOSet
                         cESM rrRet4 = new cESM();
                         rrRet4.JoinTrans(this);
 
-                        rrRet4.zv(tab.TabName, tab.TabName_0, sFldNameche, tab.DtId, sFldIdcc);
+                        rrRet4.RedefineRules(tab.TabName, tab.TabName_0, sFldNameche, tab.DtId, sFldIdcc);
                     }
                 }
             }
