@@ -3,12 +3,10 @@
 
 public enum ESEnum_SysAutoTaskSchType
 {
-    None = 0,
     Frequency = 1
 }
 
 public enum ESEnum_SchTaskState
 {
-    SchTaskState_NotProcessed = 0,
-    SchTaskState_Processed = 1
+    SchTaskState_NotProcessed = 0
 }

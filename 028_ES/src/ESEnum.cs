@@ -6,7 +6,6 @@ namespace ESEnum
     public enum CESEnum_DocumentOpenState
     {
         NotOpen = 0,
-        Open = 1,
         ShareEditing = 2
     }
 
@@ -14,7 +13,6 @@ namespace ESEnum
     public enum CESEnum_IdUsedStates
     {
         Aactive = 1,
-        Used = 2,
         RepCaseUsed = 3
     }
 

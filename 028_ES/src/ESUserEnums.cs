@@ -4,7 +4,6 @@
 /// <summary>ES_User.AccState as the login checks it (the numbers of CESEnum_UserState).</summary>
 public enum CESEnum_UserAccState
 {
-    sNormal = 0,
     sLocked = 1,
     sNoUse = 2
 }
@@ -13,7 +12,6 @@ public enum CESEnum_UserAccState
 public enum CESEnum_AccState
 {
     normal = 0,
-    locked = 1,
     disable = 2,
     waitAudit = 3
 }
@@ -28,16 +26,12 @@ public enum CESEnum_LoginLogState
 /// <summary>A registration's audit state (the numbers of CESEnum_UserRegState).</summary>
 public enum CESEnum_RegisterState
 {
-    none = 0,
-    waiting = 1,
-    passed = 2,
     audFaile = 3
 }
 
 /// <summary>Flag columns stored as 0/1.</summary>
 public enum Enum_Logic
 {
-    no = 0,
     yes = 1
 }
 
