@@ -896,7 +896,7 @@ public partial class ESUserRepo : BOSet
                             newUser.DeptNo = "";
                             newUser.DeptPath = "";
                             newUser.RoleNames = "";
-                            if (!tmpRepo.Save(ref newUser, false, false, false))
+                            if (!tmpRepo.Save(ref newUser, false, false, false, null, null, false))
                             {
                                 throw new Exception(tmpRepo.ErrDescription);
                             }
@@ -1000,7 +1000,7 @@ public partial class ESUserRepo : BOSet
                     newUser.DeptPath = "";
                     newUser.RoleNames = "";
                 }
-                tmpRepo.Save(ref newUser, false, false, false);
+                tmpRepo.Save(ref newUser, false, false, false, null, null, false);
             }
 
             return CommitTrans(ref blnSavePoint);
@@ -1014,5 +1014,238 @@ public partial class ESUserRepo : BOSet
         {
             EndTrans(blnSavePoint);
         }
+    }
+
+    /// <summary>
+    /// The table of the users' extra properties, ES_UserAddProp: its key UserId and the 50 columns APF01..APF50, typed
+    /// as their settings say. flds is set to the columns to write: UserId and the ones a setting defines (only those
+    /// stand in the table).
+    /// </summary>
+    private BOTable GetTable(ESAddPropSettings settings, ref string flds)
+    {
+        BOTable t = new BOTable();
+        t.SetTableName("ES_UserAddProp", "", "", "", "");
+        t.AddField("UserId", ESDataTypes.esInteger, "", "", 0, true);
+        flds = "UserId";
+        for (int i = 1; i <= 50; i++)
+        {
+            string name = "APF" + i.ToString().PadLeft(2, '0');
+            ESAddPropSetting x = settings.Item(name);
+            t.AddField(name, x == null ? ESDataTypes.esString : DBHelper.DataTypeString2Enum(x.DataType), "", "", x == null ? 0 : x.L);
+            if (x != null)
+            {
+                flds += "," + name;
+            }
+        }
+        t.JoinTrans(this);
+        return t;
+    }
+
+    /// <summary>The extra properties (ES_UserAddProp) of user userId, by column name; empty when the user has none.</summary>
+    private CESType_UserAddProp GetAddProp(int userId, ESAddPropSettings settings)
+    {
+        CESType_UserAddProp p = new CESType_UserAddProp();
+        p.UserId = userId;
+        string flds = "";
+        BOTable t = GetTable(settings, ref flds);
+        t.SetFilter("UserId", userId);
+        if (!t.GetOne(flds))
+        {
+            ThrowError(t.ErrInfo);
+        }
+        foreach (string name in flds.Split(','))
+        {
+            if (name != "UserId" && t.RecordNum > 0)
+            {
+                p.List[name] = t.GetFldValue<object>(name, 0);
+            }
+        }
+        return p;
+    }
+
+    /// <summary>
+    /// Stores the pictures of extra properties in ES_CasePic under their record id (user id + "_" + column): the
+    /// pictures there before are removed, and the file sourcePath is written under the new number, unless the number is
+    /// empty (the picture is cleared).
+    /// </summary>
+    private void SavePicOrLinks(List<CESType_PicOrLinkInfo> pics)
+    {
+        foreach (CESType_PicOrLinkInfo x in pics)
+        {
+            cESParams ps = new cESParams();
+            ps.SetText(0, "RcId", x.rcId);
+            string sql = "delete from ES_CasePic where RcId=?";
+            if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+            if (string.IsNullOrEmpty(x.no))
+            {
+                continue;
+            }
+            ps = new cESParams();
+            ps.SetText(0, "RcId", x.rcId);
+            ps.SetText(1, "No", x.no);
+            ps.SetInt(2, "RtfId", x.rtfId);
+            ps.SetText(3, "Name", x.fileName);
+            ps.SetText(4, "Type", x.fileType);
+            ps.SetInt(5, "Sh", x.sh);
+            ps.SetInt(6, "R", x.r);
+            ps.SetInt(7, "C", x.c);
+            ps.SetBlob(8, "Pic", x.sourcePath);
+            sql = "insert into ES_CasePic (RcId,No,RtfId,Name,Type,Sh,R,C,Pic) values (?,?,?,?,?,?,?,?,?)";
+            if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+        }
+    }
+
+    /// <summary>The application databases other than this one, as a list.</summary>
+    private List<string> OtherAppDbs()
+    {
+        ESApplicationRepo oW = new ESApplicationRepo();
+        oW.Connect(m_oConnState, CESDefine.ESSystem, "");
+        List<string> dbs = new List<string>();
+        foreach (string db in oW.GetAllAppDb().Split(','))
+        {
+            if (db != "" && !db.Equals(m_oDba.db, StringComparison.OrdinalIgnoreCase))
+            {
+                dbs.Add(db);
+            }
+        }
+        return dbs;
+    }
+
+    /// <summary>
+    /// Writes user userId of this database into database db: as user targetId there (0 adds it), in department deptId
+    /// (0 keeps that user's own, or the root for a new one), linked to linkId, with no roles. Throws on failure.
+    /// </summary>
+    private void SaveCopyIn(string db, int userId, int targetId, int deptId, int linkId, bool withRegInfo, bool withRoles)
+    {
+        ESUser c = GetOne(userId);
+        if (c == null)
+        {
+            ThrowError(ErrInfo);
+        }
+        ESUserRepo tmpRepo = new ESUserRepo();
+        tmpRepo.Connect(m_oConnState, db, "");
+        ESUser old = targetId == 0 ? null : tmpRepo.GetOne(targetId);
+        c.Id = targetId;
+        c.ExistsInDB = old != null;
+        c.DeptId = deptId != 0 || old == null ? deptId : old.DeptId;
+        c.DeptName = "";
+        c.DeptNo = "";
+        c.DeptPath = "";
+        c.RoleNames = "";
+        c.LinkId = linkId;
+        if (!tmpRepo.Save(ref c, false, withRegInfo, withRoles, null, null, false))
+        {
+            ThrowError(tmpRepo.ErrInfo);
+        }
+    }
+
+    /// <summary>
+    /// When the accounts of all application databases are managed as one (ConsolidatedAccount), copies user x, just
+    /// saved here, to each other application database: under the id of the user of the same name or login there, else
+    /// as a new user, as SynchronousUserToOtherdb does.
+    /// </summary>
+    private void SynchronousUser(ESUser x, bool isNew, bool withRegInfo, bool withRoles)
+    {
+        ESSysSettingRepo setRepo = new ESSysSettingRepo();
+        setRepo.Connect(m_oConnState, CESDefine.ESSystem);
+        cESSysSetting option = setRepo.GetOption(false);
+        if (option == null || !option.ConsolidatedAccount || m_oDba.db.Equals(CESDefine.ESSystem, StringComparison.OrdinalIgnoreCase))
+        {
+            return;
+        }
+        foreach (string db in OtherAppDbs())
+        {
+            ESUserRepo tmpRepo = new ESUserRepo();
+            tmpRepo.Connect(m_oConnState, db, "");
+            ESUsers users = tmpRepo.GetAll(true);
+            if (users == null)
+            {
+                ThrowError(tmpRepo.ErrInfo);
+            }
+            ESUser same = users.Item(x.Name);
+            if (same == null)
+            {
+                foreach (ESUser u in users)
+                {
+                    if (string.Equals(u.Login, x.Login, StringComparison.OrdinalIgnoreCase)) same = u;
+                }
+            }
+            SaveCopyIn(db, x.Id, same == null ? 0 : same.Id, 0, x.LinkId, withRegInfo, withRoles);
+        }
+    }
+
+    /// <summary>Deletes, in every application database, the users linked (LinkId) to the global users of the comma list ids just deleted from ESSystem.</summary>
+    private void SynchronousLinkedUser(string ids)
+    {
+        if (string.IsNullOrEmpty(ids) || !m_oDba.db.Equals(CESDefine.ESSystem, StringComparison.OrdinalIgnoreCase))
+        {
+            return;
+        }
+        foreach (string db in OtherAppDbs())
+        {
+            ESUserRepo tmpRepo = new ESUserRepo();
+            tmpRepo.Connect(m_oConnState, db, "");
+            string linked = tmpRepo.GetUserIdsInApp(ids), deleted = "", failNames = "";
+            if (linked != "" && !tmpRepo.Delete_n(linked, ref deleted, ref failNames, false))
+            {
+                ThrowError(tmpRepo.ErrInfo);
+            }
+        }
+    }
+
+    /// <summary>
+    /// Writes the global user u of ESSystem into the users linked to it (LinkId) in every application database; a new
+    /// global user (isNew) is added to each as a linked user in department deptId (0: the root).
+    /// </summary>
+    public bool SyncGlobalUserToApp(ESUser u, int deptId = 0, bool isNew = false)
+    {
+        try
+        {
+            foreach (string db in OtherAppDbs())
+            {
+                ESUserRepo tmpRepo = new ESUserRepo();
+                tmpRepo.Connect(m_oConnState, db, "");
+                string linked = tmpRepo.GetUserIdsInApp(u.Id.ToString());
+                if (linked == "" && isNew)
+                {
+                    SaveCopyIn(db, u.Id, 0, deptId, u.Id, false, false);
+                }
+                foreach (string id in linked.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+                {
+                    SaveCopyIn(db, u.Id, int.Parse(id), deptId, u.Id, false, false);
+                }
+            }
+            return true;
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+    }
+
+    /// <summary>
+    /// Tells the IM server that user u logs in anew (esopLogin), so that it takes the account's changed or cleared
+    /// password; sent only when notifyIm.
+    /// </summary>
+    private void InvokeOnLogin(ESUser u, bool isIm, bool notifyIm, bool withSession)
+    {
+        if (!notifyIm)
+        {
+            return;
+        }
+        cMsgInfoNew m = new cMsgInfoNew();
+        m.UserInfo.Uid = u.Id.ToString();
+        m.UserInfo.UserLogin = u.Login;
+        m.UserInfo.UserName = u.Name;
+        m.UserInfo.Db = m_oConnState.db;
+        m.UserInfo.Server = m_oConnState.server;
+        m.UserInfo.IsIm = isIm;
+        if (withSession)
+        {
+            m.UserInfo.SessionId = m_oConnState.loginInfo.sesId;
+        }
+        m.MsgInfo.ESop = CESEnum_IMesop.esopLogin;
+        cIMA.SendMsgNotify(m_oConnState, m);
     }
 }
