@@ -7,7 +7,7 @@ using Newtonsoft.Json;
 
 public class ESUser : BOItem
 {
-    private const string PwdSm4Key = "<SM4_KEY>";
+    private const string PwdSm4Key = ESUser1.PwdKey;
 
     internal bool pwdOnlyInMemory;
     internal DateTime _markTime = default(DateTime);
@@ -669,7 +669,7 @@ public class ESUser : BOItem
 
             if (!string.IsNullOrEmpty(_pwdHash))
             {
-                pwd = DBHelper.DecryptSM4(this._pwdHash, "");
+                pwd = DBHelper.DecryptSM4(this._pwdHash, PwdSm4Key);
             }
             if (!string.IsNullOrEmpty(user._pwd))
             {
@@ -682,7 +682,7 @@ public class ESUser : BOItem
 
         if (!string.IsNullOrEmpty(this._pwd))
         {
-            pwdStr = DBHelper.DecryptSM4(this._pwd, "");
+            pwdStr = DBHelper.DecryptSM4(this._pwd, PwdSm4Key);
         }
         if (!string.IsNullOrEmpty(user._pwd))
         {

@@ -6,7 +6,9 @@ using Newtonsoft.Json;
 
 public class ESUser1 : BOItem {
 
-    internal const string PwdKey = "SM4_KEY_PLACEHOLDER";
+    // The key of the stored password hashes: every reader (CheckPwd, ESUser.VerifyPwd, the hashed-password logins of
+    // ESUserConnSvr1Repo.ValidateUser) and writer (Pwd here and in ESUser) names it.
+    internal const string PwdKey = "-+00 % 8Lo#09";
 
     internal bool PwdChanged = false;
 
@@ -135,11 +137,11 @@ public class ESUser1 : BOItem {
                 result = true;
             }
         } else if (type == CESEnum_PwdType.IsMd5SM4) {
-            if (Pubfunc.MD5_Str(pwd) == DBHelper.DecryptSM4(stored, "")) {
+            if (Pubfunc.MD5_Str(pwd) == DBHelper.DecryptSM4(stored, PwdKey)) {
                 result = true;
             }
         } else if (type == CESEnum_PwdType.IsSM3SM4) {
-            if (DBHelper.SM3_Str(pwd) == DBHelper.DecryptSM4(stored, "")) {
+            if (DBHelper.SM3_Str(pwd) == DBHelper.DecryptSM4(stored, PwdKey)) {
                 result = true;
             }
         }

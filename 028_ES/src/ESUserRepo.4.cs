@@ -295,7 +295,7 @@ public partial class ESUserRepo : BOSet
             this.MainTable.ClearValues();
 
             this.MainTable.SetFldValue("UserId", userId, userId, 0, null, Enum_FldValueState.normal, true, false);
-            this.MainTable.SetFldValue("AddPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(pwd), "<SM4_KEY>"), 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("AddPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(pwd), ESUser1.PwdKey), 0, false, null, Enum_FldValueState.normal, true, false, true);
             this.MainTable.SetFldValue("AddPwdType", CESEnum_PwdType.IsSM3SM4, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.BeginTrans(ref bSelfTrans);
