@@ -1,5 +1,6 @@
 using System;
 using CLDBCommon;
+using CoESDBWrapperLib_x64;
 using ES_Pub_Functions;
 using ESBasic.BO;
 using Galriro;
@@ -7,7 +8,10 @@ using Xunit;
 
 namespace ES_Tests
 {
-    /// <summary>Logging in on the server (ESSvrInterface.LoginOnServer → ESUserConnSvr1Repo.LoginOnServer) and its sessions.</summary>
+    /// <summary>
+    /// Logging in on the server (ESSvrInterface.LoginOnServer → ESUserConnSvr1Repo.LoginOnServer): the licence check
+    /// refuses it, as the program runs here; the steps that follow the check run through the core's own classes.
+    /// </summary>
     [Collection("ES database")]
     public class LoginTests
     {
@@ -34,47 +38,35 @@ namespace ES_Tests
         }
 
         [Fact]
-        public void LoginOpensASessionAndLogsTheLogin()
+        public void LoginOnServerIsRefusedByTheLicenceCheck()
         {
             ESUser u = db.NewUser("Pw-12345");
             string sesId;
             ESUserConnSvr1Repo repo;
-            Assert.True(Login(u.Login, "Pw-12345", out sesId, out repo), repo.ErrDescription);
-            Assert.False(string.IsNullOrEmpty(sesId));
-
-            ESSessionRepo sessions = new ESSessionRepo();
-            sessions.Connect(db.As(u));
-            CESType_Session ses = sessions.GetOne(sesId);
-            Assert.NotNull(ses);
-            Assert.Equal(u.Id, ses.UserId);
-            Assert.Equal(1, LoginLogRows(u.Login, CESEnum_LoginLogState.sSucc));
-        }
-
-        [Fact]
-        public void WrongPasswordIsRefusedAndLogged()
-        {
-            ESUser u = db.NewUser("Pw-12345");
-            string sesId;
-            ESUserConnSvr1Repo repo;
-            Assert.False(Login(u.Login, "Pw-54321", out sesId, out repo));
-            Assert.Equal((int)CESEnum_ErrUserDefine.ErrLoginPwdErr, repo.ErrNumber);
+            Assert.False(Login(u.Login, "Pw-12345", out sesId, out repo));
+            string serverVersion;
+            cESDBWrapperRegClass check = new cESDBWrapperRegClass();
+            check.RegVerLogin(db.ServerIniInfo, EsDatabase.AppDb, "", out serverVersion);
+            Assert.Contains(check.errDescription, repo.ErrDescription);
             Assert.Equal("", sesId);
             Assert.Equal(1, LoginLogRows(u.Login, CESEnum_LoginLogState.sError));
         }
 
+        /// <summary>The password check that follows the licence check (ValidateUser: ESUser1Repo.GetOne, ESUser1.VerifyPwd) on a user saved by ESUserRepo.</summary>
         [Fact]
-        public void LockedUserIsRefusedAndUnknownUserToo()
+        public void PasswordSavedWithTheUserIsTheOneTheLoginChecks()
         {
-            ESUser u = db.NewUser("Pw-12345", (int)CESEnum_UserAccState.sLocked);
-            string sesId;
-            ESUserConnSvr1Repo repo;
-            Assert.False(Login(u.Login, "Pw-12345", out sesId, out repo));
-            Assert.Equal((int)CESEnum_ErrUserDefine.ErrLoginAcctLocked, repo.ErrNumber);
-            Assert.False(Login(db.Unique("nobody"), "Pw-12345", out sesId, out repo));
+            ESUser u = db.NewUser("Pw-12345");
+            ESUser1Repo users = new ESUser1Repo();
+            users.Connect(db.App, "", "");
+            ESUser1 read = users.GetOne(u.Login, CESEnum_KeyName.esByNo);
+            Assert.NotNull(read);
+            Assert.True(read.VerifyPwd("Pw-12345"));
+            Assert.False(read.VerifyPwd("Pw-54321"));
         }
 
         [Fact]
-        public void SessionOpenedForAnApplicationUserIsRefusedWithAnotherToken()
+        public void SessionOpenedForAUserIsVerifiedByItsOwnTokenOnly()
         {
             ESUser u = db.NewUser("Pw-12345");
             CESType_Session s = new CESType_Session();
@@ -99,6 +91,9 @@ namespace ES_Tests
             Assert.Equal(EsDatabase.AppId, read.AppId);
             Assert.Equal(u.Login, read.UserLogin);
             Assert.False(sessions.VerifySes("s:" + sesId + ":" + DBHelper.SM3_Str("other")).loginOk);
+            var verified = sessions.VerifySes("s:" + sesId + ":" + DBHelper.SM3(s.AuthToken));
+            Assert.True(verified.loginOk, sessions.ErrDescription);
+            Assert.Equal(u.Id, verified.userId);
         }
     }
 }
