@@ -650,7 +650,7 @@ public class ESSysSettingRepo : BOSet
             //校验数据库连接密码        
             ServerIni serverIni = new ServerIni();
             serverIni.Read((AppDomain.CurrentDomain.BaseDirectory + "server.ini"));
-            string pwd = serverIni.EncryPwd(dbPwd);            
+            string pwd = DBHelper.EncryptInner(dbPwd);            
             CLDBCommon.DBAgent agent = new CLDBCommon.DBAgent();
             bool connected = agent.CanConnect(serverIni.dbmsType, serverIni.dbServer, serverIni.dbPort, "ESSystem", serverIni.dbUid, pwd,true, serverIni.driverType, DBHelper.GetDBDriver(serverIni.dbmsType), "", "", serverIni.entryDb);
             if (!connected)

@@ -507,7 +507,7 @@ public partial class ESUserRepo : BOSet
             ServerIni ini = new ServerIni();
             ini.Read(AppDomain.CurrentDomain.BaseDirectory + "server.ini");
 
-            string encryPwd = ini.EncryPwd(dbPwd);
+            string encryPwd = DBHelper.EncryptInner(dbPwd);
             CLDBCommon.DBAgent dba = new CLDBCommon.DBAgent();
 
             bool ret = dba.CanConnect(ini.dbmsType, ini.dbServer, ini.dbPort, "ESSystem", ini.dbUid, encryPwd, true, ini.driverType, DBHelper.GetDBDriver( ini.dbmsType), "", "", ini.entryDb);

@@ -110,12 +110,6 @@ public class ServerIni: IniHelper
         }
     }
 
-    /// <summary>The database password pwd in the form dbPwd keeps it (encrypted with the core's inner key).</summary>
-    public string EncryPwd(string pwd)
-    {
-        return DBHelper.EncryptInner(pwd);
-    }
-
     /// <summary>
     /// A zero port or max_fd_size is written as 7777 or 400, matching the defaults used by Read.
     /// </summary>
