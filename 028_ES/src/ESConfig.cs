@@ -194,6 +194,12 @@ using System.Linq;
 		private ESRtFldSign fldSign = new ESRtFldSign();
 
 		internal string StdSpec = "";
+
+		/// <summary>The standard's export description (its XML), which a table's export sets and the field's XML carries.</summary>
+		public string StdDesc = "";
+
+		/// <summary>ListFill with the list's columns and the fields by name, for a table's export.</summary>
+		public string ListFillDesc = "";
 	}
 
 	public class ESRtFldSign
@@ -296,6 +302,9 @@ using System.Linq;
 		internal string BindSpec = "";
 
 		public string Content = "";
+
+		/// <summary>The data table of the bound field (a table's export writes it before the field name).</summary>
+		public string BindDtName = "";
 	}
 
 	public class ESRtFldStdBindList : BOList<ESRtFldStd_BindTo>
