@@ -786,6 +786,22 @@ public partial class cESM: BaseDBOperator
 
     ESCasePic casePic = new ESCasePic();
 
+    /// <summary>
+    /// One group of records written as one case: grpKey is the group's key; ss1 the record id,
+    /// ss3 the work item id and ss4 the worker name reserved for it; sa1 the operating user;
+    /// agd/age the web API id and name that a request group is bound to.
+    /// </summary>
+    internal class bf
+    {
+        public string grpKey = "";
+        public string ss1 = "";
+        public string ss3 = "";
+        public string ss4 = "";
+        public int sa1;
+        public int agd;
+        public string age = "";
+    }
+
     private class TabInfo
     {
         public string Name = "";

@@ -89,7 +89,7 @@ public partial class cESM : BaseDBOperator
         // last kk is kept for the body write-back below.
         foreach (cESM.bf ef in tbIds.Values)
         {
-            lastKk = ef.afz;
+            lastKk = ef.grpKey;
             if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
             {
                 ThrowError(eswar.ErrInfo);
@@ -341,7 +341,7 @@ public partial class cESM : BaseDBOperator
                     if (!tbIds.ContainsKey(sql_update))
                     {
                         rtId = new cESM.bf();
-                        rtId.afz = sql_update;
+                        rtId.grpKey = sql_update;
                         tbIds.Add(sql_update, rtId);
                     }
                 }
@@ -354,7 +354,7 @@ public partial class cESM : BaseDBOperator
                     sql_update = Pubfunc.GetRndName() + keyId.ToString();
                     keys.Add(kk, sql_update);
                     rtId = new cESM.bf();
-                    rtId.afz = sql_update;
+                    rtId.grpKey = sql_update;
                     tbIds.Add(sql_update, rtId);
                 }
                 // The raw kk is overwritten with the generated name so the insert below carries
@@ -650,7 +650,7 @@ public partial class cESM : BaseDBOperator
                     if (!tbIds.ContainsKey(sql_update))
                     {
                         rtId = new cESM.bf();
-                        rtId.afz = sql_update;
+                        rtId.grpKey = sql_update;
                         if (mi.FillerType == 1 && mi.FillerRtfId != 0)
                         {
                             // Here tbIds has no entry for sql_update yet, so this indexer lookup
@@ -671,7 +671,7 @@ public partial class cESM : BaseDBOperator
                     sql_update = Pubfunc.GetRndName() + keyId.ToString();
                     keys.Add(kk, sql_update);
                     rtId = new cESM.bf();
-                    rtId.afz = sql_update;
+                    rtId.grpKey = sql_update;
                     if (mi.FillerType == 1 && mi.FillerRtfId != 0)
                     {
                         rtId.agd = rs2.get_fieldsInt(3);

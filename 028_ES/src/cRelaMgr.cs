@@ -606,6 +606,8 @@ public class cRepCase : BOItem
     public CESType_Operator Filler = new CESType_Operator();
     public CESType_Operator LstFiller = new CESType_Operator();
     public string OpenByName = "";
+    public int OpenById;
+    public int OpenMode;
     public DateTime FillDate = new DateTime();
     public DateTime LstFillDate = new DateTime();
     public string FillUser = "";

@@ -1,0 +1,277 @@
+using System;
+using System.Collections.Generic;
+using CLDBCommon;
+
+/// <summary>
+/// ES_RepCase 表对应仓库类: one row per case (record) of a template, with its filler, lock,
+/// open and work item state.
+/// </summary>
+public class cRepCaseRepo : BOSet
+{
+    private cRepCase _BO = new cRepCase();
+
+    public cRepCaseRepo()
+    {
+        Init_();
+    }
+
+    protected override void GetBO_()
+    {
+        _BO = getRc(0);
+    }
+
+    protected override void Init_()
+    {
+        this.SetMainTable("ES_RepCase", "", "", "", "", "");
+
+        this.AddFldInMain("RcId", ESDataTypes.ESVarChar, "", "", 20, true, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("RtId", ESDataTypes.ESVarChar, "", "", 20, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("RcDesc", ESDataTypes.ESVarChar, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("WiId", ESDataTypes.ESVarChar, "", "", 20, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("State", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("NoticeState", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("LockState", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("LockDeleteState", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("OpenState", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("OpenBy", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("OpenByName", ESDataTypes.ESVarChar, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("OpenBySesId", ESDataTypes.ESVarChar, "", "", 20, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("FillDate", ESDataTypes.ESDateTime, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("fillUser", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("fillUserName", ESDataTypes.ESVarChar, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("fillDept", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("fillDeptName", ESDataTypes.ESVarChar, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("LstFillDate", ESDataTypes.ESDateTime, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("LstFiller", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+        this.AddFldInMain("LstFillerName", ESDataTypes.ESVarChar, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
+    }
+
+    private void SetProperty(cRepCase rc, int row = 0)
+    {
+        MainTable.SetFldValue("RcId", rc.Id, row);
+        MainTable.SetFldValue("RtId", rc.RtId, row);
+        MainTable.SetFldValue("RcDesc", rc.Desc, row);
+        MainTable.SetFldValue("WiId", rc.WiId, row);
+        MainTable.SetFldValue("State", rc.State, row);
+        MainTable.SetFldValue("LockState", rc.Locked ? 1 : 0, row);
+        MainTable.SetFldValue("LockDeleteState", rc.LockedDelete ? 1 : 0, row);
+        MainTable.SetFldValue("fillUser", rc.Filler.UserId, row);
+        MainTable.SetFldValue("fillUserName", rc.Filler.UserName, row);
+        MainTable.SetFldValue("fillDept", rc.Filler.DeptId, row);
+        MainTable.SetFldValue("fillDeptName", rc.Filler.DeptName, row);
+        MainTable.SetFldValue("LstFiller", rc.LstFiller.UserId, row);
+        MainTable.SetFldValue("LstFillerName", rc.LstFiller.UserName, row);
+        MainTable.SetFldValue("LstFillDate", DateTime.Now, row);
+    }
+
+    private cRepCase getRc(int row = 0)
+    {
+        cRepCase r = new cRepCase();
+        r.Id = MainTable.GetFldValue<string>("RcId", row);
+        r.RtId = MainTable.GetFldValue<string>("RtId", row);
+        r.Desc = MainTable.GetFldValue<string>("RcDesc", row);
+        r.WiId = MainTable.GetFldValue<string>("WiId", row);
+        r.State = MainTable.GetFldValue<int>("State", row);
+        r.Locked = MainTable.GetFldValue<int>("LockState", row) == 1;
+        r.LockedDelete = MainTable.GetFldValue<int>("LockDeleteState", row) == 1;
+        r.Opened = MainTable.GetFldValue<int>("OpenState", row) == 1;
+        r.OpenById = MainTable.GetFldValue<int>("OpenBy", row);
+        r.OpenByName = MainTable.GetFldValue<string>("OpenByName", row);
+        r.FillDate = MainTable.GetFldValue<DateTime>("FillDate", row);
+        r.LstFillDate = MainTable.GetFldValue<DateTime>("LstFillDate", row);
+        r.Filler.UserId = MainTable.GetFldValue<int>("fillUser", row);
+        r.Filler.UserName = MainTable.GetFldValue<string>("fillUserName", row);
+        r.Filler.DeptId = MainTable.GetFldValue<int>("fillDept", row);
+        r.Filler.DeptName = MainTable.GetFldValue<string>("fillDeptName", row);
+        r.FillUser = r.Filler.UserName;
+        r.LstFiller.UserId = MainTable.GetFldValue<int>("LstFiller", row);
+        r.LstFiller.UserName = MainTable.GetFldValue<string>("LstFillerName", row);
+        r.__n280381b4c8703632d91e387f();
+        return r;
+    }
+
+    /// <summary>The case, or null with the error set when there is none.</summary>
+    public cRepCase GetOne(string rcId)
+    {
+        ClearErr();
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RcId", rcId);
+        if (!MainTable.GetOne("", false))
+        {
+            SetErr(MainTable.ErrInfo);
+            return null;
+        }
+        if (MainTable.RecordNum == 0)
+        {
+            SetErr(53111, rcId);
+            return null;
+        }
+        return getRc(0);
+    }
+
+    /// <summary>The case's state; a case that is not there throws.</summary>
+    public void CheckState(string rcId, ref cRepCase rc)
+    {
+        rc = GetOne(rcId);
+        if (rc == null) ThrowError(ErrInfo);
+    }
+
+    /// <summary>
+    /// The case's template, work item, whether another user has it open (and who), its
+    /// description, whether it exists, whether it is locked and locked against deletion, and its state.
+    /// </summary>
+    public void CheckState(string rcId, ref string rtId, ref string wiId, ref bool openedByOther, ref string openByName, ref string desc,
+        ref bool exists, ref bool locked, ref bool lockedDelete, ref int state)
+    {
+        cRepCase rc = GetOne(rcId);
+        exists = rc != null;
+        if (rc == null) return;
+        rtId = rc.RtId;
+        wiId = rc.WiId;
+        openedByOther = rc.Opened && rc.OpenById != this.st.loginInfo.userId;
+        openByName = rc.OpenByName;
+        desc = rc.Desc;
+        locked = rc.Locked;
+        lockedDelete = rc.LockedDelete;
+        state = rc.State;
+    }
+
+    public void CheckState(string rcId, ref string rtId, ref string wiId, ref bool openedByOther, ref string openByName, ref string desc,
+        ref bool exists, ref bool locked, ref int state)
+    {
+        bool lockedDelete = false;
+        CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref lockedDelete, ref state);
+    }
+
+    /// <summary>Adds a new case, filled now by the given user.</summary>
+    public bool rz(ref cRepCase rc, bool immediate, int userId, string userName)
+    {
+        rc.Filler.UserId = userId;
+        rc.Filler.UserName = userName;
+        rc.LstFiller.UserId = userId;
+        rc.LstFiller.UserName = userName;
+        rc.FillDate = DateTime.Now;
+        List<cRepCase> rcs = new List<cRepCase>();
+        rcs.Add(rc);
+        return sa(rcs, immediate, userId, userName);
+    }
+
+    /// <summary>Adds the cases in one transaction.</summary>
+    public bool sa(List<cRepCase> rcs, bool immediate, int userId, string userName)
+    {
+        bool bTrans = false;
+        ClearErr();
+        try
+        {
+            BeginTrans(ref bTrans);
+            foreach (cRepCase rc in rcs)
+            {
+                ClearValuesAndFilter();
+                SetProperty(rc);
+                MainTable.SetFldValue("FillDate", DateTime.Now);
+                MainTable.SetFldValue("OpenState", 0);
+                MainTable.SetFldValue("NoticeState", 0);
+                if (!Add(false, "", true)) return false;
+            }
+            return CommitTrans(ref bTrans);
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+        finally
+        {
+            EndTrans(bTrans);
+        }
+    }
+
+    /// <summary>Writes the case's description, state, work item and last filler.</summary>
+    public bool sb(cRepCase rc, bool withWi)
+    {
+        ClearErr();
+        ClearValuesAndFilter();
+        MainTable.SetFldValue("RcId", rc.Id, rc.Id);
+        MainTable.SetFldValue("RcDesc", rc.Desc);
+        MainTable.SetFldValue("State", rc.State);
+        if (withWi) MainTable.SetFldValue("WiId", rc.WiId);
+        MainTable.SetFldValue("LstFiller", rc.LstFiller.UserId);
+        MainTable.SetFldValue("LstFillerName", rc.LstFiller.UserName);
+        MainTable.SetFldValue("LstFillDate", DateTime.Now);
+        return Update(true, "", false, "RcDesc,State," + (withWi ? "WiId," : "") + "LstFiller,LstFillerName,LstFillDate");
+    }
+
+    /// <summary>Deletes the case row.</summary>
+    public void setDel(string rcId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RcId", rcId);
+        if (!MainTable.Delete(true)) ThrowError(MainTable.ErrInfo);
+    }
+
+    /// <summary>Marks the case as read (its notice is passed) once it is opened.</summary>
+    public void setNotReadPass(string kk, string rcId)
+    {
+        string sql = "update ES_RepCase set NoticeState=0 where RcId=@RcId";
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+    }
+
+    /// <summary>Checks the cases in: clears their open mark (only this session's unless ignoreSesId).</summary>
+    public void sj(string rcIds, bool ignoreSesId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("RcId", rcIds);
+        if (!ignoreSesId) MainTable.SetFilter("OpenBySesId", this.st.loginInfo.sesId);
+        MainTable.SetFldValue("OpenState", 0);
+        MainTable.SetFldValue("OpenBy", 0);
+        MainTable.SetFldValue("OpenByName", "");
+        MainTable.SetFldValue("OpenBySesId", "");
+        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+    }
+
+    /// <summary>The task's cleared fields leave the case unfilled again: its last filler is cleared.</summary>
+    public void sf(string rcId, string clearFieldIds)
+    {
+        if (string.IsNullOrEmpty(clearFieldIds)) return;
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RcId", rcId);
+        MainTable.SetFldValue("LstFillDate", DateTime.Now);
+        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+    }
+
+    /// <summary>After a template's data is deleted its cases are no longer open.</summary>
+    public void se(string rtId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RtId", rtId);
+        MainTable.SetFldValue("OpenState", 0);
+        MainTable.SetFldValue("OpenBy", 0);
+        MainTable.SetFldValue("OpenByName", "");
+        MainTable.SetFldValue("OpenBySesId", "");
+        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+    }
+
+    /// <summary>The template's case ids as a comma list.</summary>
+    public string GetRcIds(string rtId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RtId", rtId);
+        if (!MainTable.GetList(false, "RcId")) ThrowError(MainTable.ErrInfo);
+        List<string> ids = new List<string>();
+        for (int i = 0; i < MainTable.RecordNum; i++) ids.Add(MainTable.GetFldText("RcId", i));
+        return string.Join(",", ids);
+    }
+
+    /// <summary>Description of each listed case, by case id.</summary>
+    public Dictionary<string, string> GetRcDesc(string rcIds)
+    {
+        Dictionary<string, string> r = new Dictionary<string, string>();
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("RcId", rcIds);
+        if (!MainTable.GetList(false, "RcId,RcDesc")) ThrowError(MainTable.ErrInfo);
+        for (int i = 0; i < MainTable.RecordNum; i++) r[MainTable.GetFldText("RcId", i)] = MainTable.GetFldText("RcDesc", i);
+        return r;
+    }
+}
