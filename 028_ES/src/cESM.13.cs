@@ -18,7 +18,7 @@ using ICSharpCode.SharpZipLib.Zip;
 
 public partial class cESM: BaseDBOperator
 {
-    LocalDB localDb = new LocalDB();
+    LocalDB yn = new LocalDB();
 
     #region  AddLog
 
@@ -281,7 +281,7 @@ public partial class cESM: BaseDBOperator
     {
         bool isHis = false;
 
-        this.localDb.dhg(rtId, ref isHis);
+        this.yn.dhg(rtId, ref isHis);
 
         ESRtTableRepo oRtRepo = new ESRtTableRepo();
         ESRtTables rts = oRtRepo.GetAll_Local(rtId, this.localDba, CESEnum_TabStyle.unknown, false, false, false);
@@ -695,7 +695,7 @@ public partial class cESM: BaseDBOperator
 
     #region 系统级
 
-    ESSyncQueueRepo syncQueueRepo = new ESSyncQueueRepo();
+    ESSyncQueueRepo yw = new ESSyncQueueRepo();
     #endregion
 
     #region  临时数据
@@ -704,7 +704,7 @@ public partial class cESM: BaseDBOperator
     public string CreateBySubServerNo = "";
     #endregion
 
-    private CESType_Operator operatorInfo = new CESType_Operator();
+    private CESType_Operator yj = new CESType_Operator();
 
     Dictionary<int, CESType_Operator> operatorCache = new Dictionary<int, CESType_Operator>();
 
@@ -734,12 +734,12 @@ public partial class cESM: BaseDBOperator
     }
 
     private FillState fillState = new FillState();
-    ESUsers users = new ESUsers();
+    ESUsers yl = new ESUsers();
 
-    Dictionary<string, ESRtTables> rtTablesCache = new Dictionary<string, ESRtTables>();
-    ESRtTables lastRtTables = new ESRtTables();
+    Dictionary<string, ESRtTables> yp = new Dictionary<string, ESRtTables>();
+    ESRtTables yq = new ESRtTables();
 
-    Dictionary<string, cRules> rulesCache = new Dictionary<string, cRules>();
+    Dictionary<string, cRules> yr = new Dictionary<string, cRules>();
     Dictionary<string, RuleStamp> ruleStamps = new Dictionary<string, RuleStamp>();
     private class RuleStamp
     {
@@ -753,17 +753,17 @@ public partial class cESM: BaseDBOperator
         public int Value5;
     }
 
-    cProcInstRepo procInstRepo = new cProcInstRepo();
+    cProcInstRepo yt = new cProcInstRepo();
 
-    ESSyncSettingRepo syncSettingRepo = new ESSyncSettingRepo();
-    ESSyncSettings syncSettings = new ESSyncSettings();
+    ESSyncSettingRepo yx = new ESSyncSettingRepo();
+    ESSyncSettings yz = new ESSyncSettings();
 
-    FWRepo fwRepo = new FWRepo();
+    FWRepo zb = new FWRepo();
 
-    Dictionary<string, BOTable> tableCache = new Dictionary<string, BOTable>();
-    Dictionary<string, cRuleNewCase> ruleNewCaseCache = new Dictionary<string, cRuleNewCase>();
+    Dictionary<string, BOTable> zc = new Dictionary<string, BOTable>();
+    Dictionary<string, cRuleNewCase> zd = new Dictionary<string, cRuleNewCase>();
 
-    ESStdAutoIdRepo stdAutoIdRepo = new ESStdAutoIdRepo();
+    ESStdAutoIdRepo zh = new ESStdAutoIdRepo();
     /// <summary>
     /// Reset clears the key and suffix together.
     /// </summary>
@@ -780,9 +780,9 @@ public partial class cESM: BaseDBOperator
     }
     private TmpSession tmpSession = new TmpSession();
 
-    Dictionary<string, bool> flagCache = new Dictionary<string, bool>();
+    Dictionary<string, bool> zf = new Dictionary<string, bool>();
 
-    Dictionary<string, bool> flagCache2 = new Dictionary<string, bool>();
+    Dictionary<string, bool> zg = new Dictionary<string, bool>();
 
     ESCasePic casePic = new ESCasePic();
 
@@ -801,6 +801,51 @@ public partial class cESM: BaseDBOperator
         public int agd;
         public string age = "";
     }
+
+    /// <summary>
+    /// Rtf (cell) of a template field: template afs, field afu, Rtf id afv, sheet afw, row afx,
+    /// column afy; cached in ys by "rtId_fldId".
+    /// </summary>
+    private class be
+    {
+        public string aft = "";
+        public int afu;
+        public int afv;
+        public int afw;
+        public int afx;
+        public int afy;
+    }
+    Dictionary<string, be> ys = new Dictionary<string, be>();
+
+    /// <summary>
+    /// Lock and hidden information of the current template (afi) and task (afo), as the local
+    /// table keeps it: fields with edit authority afj, auto-id fields before save afk (their ids
+    /// afm), IndexSpec afl, barcode fields before save afn, Base64 fields afp.
+    /// </summary>
+    private class LockAndHiddenInf
+    {
+        public string afi = "";
+        public string afj = "";
+        public string afk = "";
+        public string afl = "";
+        public string afm = "";
+        public string afn = "";
+        public int afo;
+        public string afp = "";
+        public string QuerySetSearch = "";
+    }
+    private LockAndHiddenInf ym = new LockAndHiddenInf();
+
+    /// <summary>Cases deleted in this object's work, as a comma list; afs clears it.</summary>
+    private class DelState
+    {
+        public string DelRcIds = "";
+        public void afs()
+        {
+            DelRcIds = "";
+        }
+    }
+    private DelState zi = new DelState();
 
     private class TabInfo
     {

@@ -14,13 +14,13 @@ public partial class cESM : BaseDBOperator
     void acb(IESRecordset rs, cRuleBase rule, bool hasTrans, string destColLabel, string defaultPrefix, bool forceCopy = false)
     {
         string prefix = "";
-        if (string.IsNullOrEmpty(this.yu))
+        if (string.IsNullOrEmpty(this.tmpSession.Key))
         {
             prefix = defaultPrefix;
         }
         else
         {
-            prefix = this.yu;
+            prefix = this.tmpSession.Key;
         }
 
         // 先获取要填充的表

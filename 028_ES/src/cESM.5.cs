@@ -910,11 +910,11 @@ using CLDBCommon;
                 if (!readOnly)
                 {
                     loadAuthDataForEdit(kh, this.yj.UserId, result.wftId,true);
-                    result.lockFlds = cAuthForEditSingle(kh, this.ym.EditFlds);
+                    result.lockFlds = cAuthForEditSingle(kh, this.ym.afj);
                 }
                 else
                 {
-                    this.ym.RtId = kh;
+                    this.ym.afi = kh;
                     this.ym.AuthData = loadAuthData(kh, "*");
                     this.SetAuthData();
                 }
@@ -944,9 +944,9 @@ using CLDBCommon;
                 // found.
                 addToDownLoadList(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
-                if (!readOnly && !string.IsNullOrEmpty(ym.EditFlds))
+                if (!readOnly && !string.IsNullOrEmpty(ym.afj))
                 {
-                    createRelativeFld(kh, ki, this.yj.UserId,ym.EditFlds , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    createRelativeFld(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
                 creAuthData(result.rtId, result.kk);
 

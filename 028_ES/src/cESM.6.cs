@@ -612,7 +612,7 @@ public partial class cESM : BaseDBOperator
 
     public bool CaseSave(string kk, string rtId, string rcId, ref string fldsHasAutoId, ref string prompt, ref string openIds, ref string wiIds, ref string openWordFiles, ref string reSaveRcIds, bool isNewCase = false, string wiId = "", int wftId = 0, string wftName = "", bool temporary = false, int userId = 0, string nextWfts = "", bool wiReadOnly = false, string formFile = "", string location = "", bool isCaxForm = false, DBAgent dbAgent = null, ESShareDocUpdStack updStack = null)
     {
-        yu = kk;
+        tmpSession.Key = kk;
         bool flag = false;
         bool flag2 = false;
             
@@ -804,9 +804,9 @@ public partial class cESM : BaseDBOperator
             if (cSaveResult != null)
             {
                 // openIds is copied whenever a save result was created, including failure paths
-                // after that point. yu is cleared only in that case.
+                // after that point. The temp session key is cleared only in that case.
                 openIds = cSaveResult.OpenIds;
-                yu = "";
+                tmpSession.Key = "";
             }
         }
     }

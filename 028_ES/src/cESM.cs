@@ -10,10 +10,10 @@ public partial class cESM : BaseDBOperator
 {
     public const string cstStaticConnSesId = "a00000";
 
-    private cRuleAgent ruleAgent;
+    private cRuleAgent yo;
     private string extInfo;
 
-    private CESEnum_IMesop imesop;
+    private CESEnum_IMesop yv;
 
     /// <summary>
     /// Exposes the private fileFormat field, which is initialised at declaration and so is never
@@ -33,7 +33,7 @@ public partial class cESM : BaseDBOperator
     }
     
     #region System settings    
-    private cESSysSetting sysSetting;
+    private cESSysSetting za;
     #endregion    
 
     private int curState;
@@ -43,7 +43,7 @@ public partial class cESM : BaseDBOperator
 
     private cTmp curTmp = null;
     private cTmpRepo curTmpRepo = null;
-    private cRepCaseRepo curRepCaseRepo = null;
+    private cRepCaseRepo zo = null;
 
     private CESEnum_fileFormat fileFormat = new CESEnum_fileFormat();
 

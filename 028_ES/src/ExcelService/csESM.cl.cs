@@ -22,15 +22,15 @@ using CLDBCommon;
             }
 
             string tmpPath;
-            // Pictures and links resolve against yu when it is set; recordList is only the
+            // Pictures and links resolve against the temp session key when it is set; recordList is only the
             // fallback path.
-            if (string.IsNullOrEmpty(yu))
+            if (string.IsNullOrEmpty(tmpSession.Key))
             {
                 tmpPath = recordList;
             }
             else
             {
-                tmpPath = yu;
+                tmpPath = tmpSession.Key;
             }
 
             String destRtId = r.RtIdDest;
