@@ -23,7 +23,7 @@ public partial class cESM : BaseDBOperator {
 		ym.afi = sUnionId_;
 		abf();
 		//取得联增数据所属的模板
-		yq = abx(sUnionId_);
+		yq = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
 		List<cy> tRts = abm(sUnionId_, ym.afj, false);
@@ -58,7 +58,7 @@ public partial class cESM : BaseDBOperator {
 		}
 
 		//清除引用单元格中的规则
-		ade(yr);
+		PackDeletedRules(yr);
 
 		BOTable btbs = null;
 		// After merging, the stored rows of the union's own templates are deleted.

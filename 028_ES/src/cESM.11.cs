@@ -699,7 +699,7 @@ public partial class cESM : BaseDBOperator
     {
         // The steps run in this order and end with a commit of localDba. A failed commit is raised with
         // localDba's own description.
-        aba(rtId, 1, wftId, false);
+        InitLockAndHiddenInf(rtId, 1, wftId, false);
         yn.dgs();
 
         adk(id, rtId, rcId, wiId, false, false);

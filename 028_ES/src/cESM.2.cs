@@ -114,7 +114,7 @@ public partial class cESM : BaseDBOperator {
                 }
                 if (item.clt == CESEnum_StdType.stdAutoId)
                 {
-                    ESRtTables ESRts = abx(rtId);
+                    ESRtTables ESRts = GetRtTables(rtId);
                     rt = ESRts.ItemById(item.clr);
                     fld = rt.Fields.ItemById(item.cls);
                     if (sysVal.Count == 0)
@@ -686,7 +686,7 @@ public partial class cESM : BaseDBOperator {
                 {//未指定字段时，按rtId、tId取需自增的字段，已取过则直接使用
                     if (ym.afi != rtId || ym.afo != tId)//没有获取过
                     {
-                        abg(rtId, tId);
+                        SetLockAndHiddenInf(rtId, tId);
                     }
                     tbname_fldname = ym.afk;
                 }
@@ -697,7 +697,7 @@ public partial class cESM : BaseDBOperator {
 
                 //格式：t:f1,f2;t2:f3,f4
                 if (string.IsNullOrEmpty(tbname_fldname)) { return true; }//没有需要自增的字段，直接返回
-                ESRtTables ESRts = abx(rtId);
+                ESRtTables ESRts = GetRtTables(rtId);
 
                 string[] arr1 = tbname_fldname.Split(';');
                 string tbName = "", flds = "";

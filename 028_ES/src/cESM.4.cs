@@ -459,7 +459,7 @@ public partial class cESM : BaseDBOperator
             else
             {
                 Dictionary<string, String> maps = new Dictionary<string, string>();
-                zj.cao(eType, cjId, display, fileName, "*", abx(display), ref maps, true, false, false);
+                zj.cao(eType, cjId, display, fileName, "*", GetRtTables(display), ref maps, true, false, false);
             }
             sql = "delete from {0} where kk='{1}'";
             sql = string.Format(sql, tableName, cjId);
@@ -738,7 +738,7 @@ public partial class cESM : BaseDBOperator
             {
                 // The sync queue gets only the ids passed in, not the parallel branches added by
                 // hhz.
-                this.aeu(CESEnum_SyncQueueOp.StopProc, this.st.db, "", rcId_t, "");
+                this.InsertSyncQueue(CESEnum_SyncQueueOp.StopProc, this.st.db, "", rcId_t, "");
             }
             string logString1 = "";
             string logString2 = "";
@@ -822,7 +822,7 @@ public partial class cESM : BaseDBOperator
             {
                 return true;
             }
-            this.aeu(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
+            this.InsertSyncQueue(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
             this.ade(this.yr);
             this.zj.caf(rcIds_parallel_all, false, "");
             bool result = this.CommitTrans(ref bTheTransIsOk);
@@ -866,7 +866,7 @@ public partial class cESM : BaseDBOperator
         {
             return;
         }
-        abx(rcId);
+        GetRtTables(rcId);
         cWorkItem wi_single = null;
         if (wis.Count == 1)
         {
@@ -897,7 +897,7 @@ public partial class cESM : BaseDBOperator
                 {
                     if (wi.State == CESEnum_wiState.wiState_Com)
                     {
-                        adg(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
+                        reverseCommit(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
                     }
                     else if (wi.State == CESEnum_wiState.wiState_Open)
                     {
@@ -916,7 +916,7 @@ public partial class cESM : BaseDBOperator
                 }
                 else if (wi.State == CESEnum_wiState.wiState_Com)
                 {
-                    adg(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
+                    reverseCommit(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
                     if (wi.First != 0)
                     {
                         aea(wi, ref delWiIds);

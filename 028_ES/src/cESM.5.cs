@@ -148,7 +148,7 @@ using CLDBCommon;
                         DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134) + string.Format("({0})", ResourceExternal.ErrMsg(53142, ruleName)), ResourceExternal.Name(53134) + ": " + ga, rtId, gj, "", CESEnum_LogType.UserOperation);
 
 
-                    this.AddSync(CESEnum_SyncQueueOp.Del, st.db, rtId, gj, "", "", "", false, 0, "");
+                    this.InsertSyncQueue(CESEnum_SyncQueueOp.Del, st.db, rtId, gj, "", "", "", false, 0, "");
                 }
                 // Rule packaging and the zj batch are skipped when inTrans is set.
                 if (!inTrans)
@@ -451,7 +451,7 @@ using CLDBCommon;
                 // wiSet is filled during the reversal when the caller passes none.
                 cWorkItem wi = wiSet.Item(wiId);
 
-                AddSync(CESEnum_SyncQueueOp.Undo, st.db, wi.RtId, "", wiId, "", "", undoAllNextSteps, 0, "");
+                InsertSyncQueue(CESEnum_SyncQueueOp.Undo, st.db, wi.RtId, "", wiId, "", "", undoAllNextSteps, 0, "");
 
                 DBHelper.LogAction(this.m_oDba, this.m_oConnState, GetErrMsg(35527), GetErrMsg(35528, wiId + ":" + wi.Desc),
                     wi.RtId, wi.RcId, wiId, CESEnum_LogType.UserOperation);

@@ -32,7 +32,7 @@ public partial class cESM : BaseDBOperator
 
     private void adk(string kk, string rtId, string rcId, string wiId = "", bool isImport = false, bool isDocParaEdit = false)
     {
-        ESRtTables eSRtTables = abx(rtId);
+        ESRtTables eSRtTables = GetRtTables(rtId);
         bool isNeedSaveXTabRowCol = false;
         foreach (ESRtTable item in eSRtTables)
         {
@@ -626,8 +626,8 @@ public partial class cESM : BaseDBOperator
             ada();
             adb();
             flag = zj.cak();
-            yq = abx(rtId);
-            abg(rtId, wftId);
+            yq = GetRtTables(rtId);
+            SetLockAndHiddenInf(rtId, wftId);
             bool isNormalSave = false;
             bool isStandSave = false;
             bool isCasePromiseSave = false;
@@ -643,7 +643,7 @@ public partial class cESM : BaseDBOperator
                 {
                     userId = yj.UserId;
                 }
-                abu(rtId, rcId, kk, userId, 0, "", false, true, true, false, null, "");
+                ExecRules(rtId, rcId, kk, userId, 0, "", false, true, true, false, null, "");
             }
             if (!string.IsNullOrEmpty(formFile))
             {
@@ -694,7 +694,7 @@ public partial class cESM : BaseDBOperator
                     eSLocationRepo.SaveCaseLocation(eSLocation, rcId, longitude, latitude);
                 }
             }
-            ade(yr);
+            PackDeletedRules(yr);
             if (updStack != null)
             {
                 ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();

@@ -184,7 +184,7 @@ public partial class cESM : BaseDBOperator
 
         if (!ifTmpSave)
         {
-            abu(ref saveResult, rtId, rcId, dataKey, userId, step, routeId, false, true, false, ifAdd ? true : ifEnd, null, memo);
+            ExecRules(ref saveResult, rtId, rcId, dataKey, userId, step, routeId, false, true, false, ifAdd ? true : ifEnd, null, memo);
             cTmpRepo repo = zn;
             if (repo == null)
             {
@@ -244,7 +244,7 @@ public partial class cESM : BaseDBOperator
                 syncOp = CESEnum_SyncQueueOp.Do;
             }
 
-            aeu(syncOp, st.db, rtId, rcId, wiId, "", extInfo, false, step, dataKey);
+            InsertSyncQueue(syncOp, st.db, rtId, rcId, wiId, "", extInfo, false, step, dataKey);
         }
 
         string logTitle = "";
@@ -718,14 +718,14 @@ public partial class cESM : BaseDBOperator
             {
                 //对完成的提交WI由于会触发产生下个WI的规则，所以先UndoWi
                 cWorkItems cwis = null;
-                adg(wiId, ref delWiIds, ref sRcIds, ref cwis, ref saveResult, true, ifCheckUndo, false, "");
+                reverseCommit(wiId, ref delWiIds, ref sRcIds, ref cwis, ref saveResult, true, ifCheckUndo, false, "");
                 cwi = cwis.Item(wiId);//更新WI的规则-如果自动创建WI的规则中被重新创建，则要保留原来的refId
             }
 
             aea(cwi, ref delWiIds);
             Pubfunc.f_appItemToList(cwi.RcId, ref sRcIds);
 
-            aeu(CESEnum_SyncQueueOp.Repear, st.db, cwi.RtId, "", wiId); //YQC-1883 入队列
+            InsertSyncQueue(CESEnum_SyncQueueOp.Repear, st.db, cwi.RtId, "", wiId); //YQC-1883 入队列
 
             DBHelper.LogAction(m_oDba, m_oConnState, GetErrMsg(35527), GetErrMsg(35528, new string[] { wiId + ":" + cwi.Desc }), cwi.RtId, cwi.RcId, wiId);
 
@@ -740,7 +740,7 @@ public partial class cESM : BaseDBOperator
 #endif
             }
 
-            ade(yr);
+            PackDeletedRules(yr);
 
             zj.caf(sRcIds);
 
@@ -797,7 +797,7 @@ public partial class cESM : BaseDBOperator
         }
 
         ESRtTableRepo esrttabrepo = new ESRtTableRepo();
-        ESRtTables esrttabs = abx(wi.RtId);
+        ESRtTables esrttabs = GetRtTables(wi.RtId);
         foreach (ESRtTable esrttab in esrttabs)
         {
             if (esrttab.Created)

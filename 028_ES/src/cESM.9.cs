@@ -77,7 +77,7 @@ public partial class cESM : BaseDBOperator
 
                     obRqs = this.aeb(sKey, iTId);
 
-                    yq = abx(sKey);
+                    yq = GetRtTables(sKey);
 
                     sRtIds = dctToCommit[sKey];
                     // 将给出的任务信息用##@@分割，并存于sRtIds_array数组
@@ -113,7 +113,7 @@ public partial class cESM : BaseDBOperator
                             objActType = (Enum_AutoCommitType)int.Parse(srtIds_sArr[7]);
                             sWiIds = sWiId;
 
-                            aba(sKey, iUserId, iTId, false);
+                            InitLockAndHiddenInf(sKey, iUserId, iTId, false);
 
                             // 需要以任务ID获取附件文件下载路径
                             cESParams oParams = new cESParams();
@@ -260,7 +260,7 @@ public partial class cESM : BaseDBOperator
                     }
                 }
 
-                ade(yr);
+                PackDeletedRules(yr);
 
                 // This commits whatever the last pass left open. If it fails, the method returns
                 // false at once, before any message is sent.

@@ -396,7 +396,7 @@ using System.Collections.Generic;
                 yr.Add(ruleKey, rules);
                 ExecRules(ref saveResult, rules, rtId, rcId, ref msg, kk, userId, wftId, wftName, true, false, Enum_DataIn.eDataInLocalDB, fileName, false);
                 // 更新缓存的规则
-                ade(yr);
+                PackDeletedRules(yr);
                 // Output values are copied, work items committed and the server notified only
                 // after the transaction commits. A failed commit returns false with the outputs
                 // untouched.

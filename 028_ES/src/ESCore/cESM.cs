@@ -76,7 +76,7 @@ using Newtonsoft.Json;
             int ii = 0;
             BOTable rsBll = rttOfFld.GetBOTable();
             rsBll.Connect(localDba);
-            ESRtTables rtss = abx(repId);
+            ESRtTables rtss = GetRtTables(repId);
             while (!rsOfPara.eof)
             {
                 isValid = true;
@@ -283,7 +283,7 @@ using Newtonsoft.Json;
             String fileName, String path, int w = 102, int h = 126)
         {
             ClearErr();
-            ESRtTables rts = abx(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTable rt = rts.ItemById(rttId);
             ESRtField rtf = rt.Fields.ItemById(rtfId);
             String sql = "";
@@ -402,7 +402,7 @@ using Newtonsoft.Json;
         public bool DeletePicFromLocalDB(String kk, String rtId, int rttId, int rtfId, string replaceStr="")
         {
             ClearErr();
-            ESRtTables rts = abx(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTable rt = rts.ItemById(rttId);
             ESRtField rtf = rt.Fields.ItemById(rtfId);
             String sql = "";

@@ -698,9 +698,9 @@ using System.Security.Cryptography;
                 // 如果模板与表格关系变了，需要重新生成模板的条码配置属性
                 if (ym.afi != rtId || ym.afo != tId)
                 {
-                    abg(rtId, tId);
+                    SetLockAndHiddenInf(rtId, tId);
                 }
-                ESRtTables rtts = abx(rtId);
+                ESRtTables rtts = GetRtTables(rtId);
 
                 // The input is ";"-separated entries of "table:fields". Unknown tables, and tables
                 // with id 0, are skipped.
@@ -750,7 +750,7 @@ using System.Security.Cryptography;
                     flds_ = flds.Split(new string[] { "||" }, StringSplitOptions.RemoveEmptyEntries);
 
                     //获取有special head 的报表表格ID串
-                    rtts = abx(rtId);
+                    rtts = GetRtTables(rtId);
                     string T_ids = "";
                     foreach (ESRtTable rtt in rtts)
                     {

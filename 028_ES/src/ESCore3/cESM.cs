@@ -462,7 +462,7 @@ using CLDBCommon;
                         yt._CreateWi_Notice(yj, oTask, ref oWi, kk, oWi.Desc, null, null,null,null,CESEnum_ImQSourceType.wfBack);
                     }
                 }
-                ade(yr);
+                PackDeletedRules(yr);
                 zj.caf(picsToDel, false, "", CESEnum_PicOrLink.none);
 
                 if (CommitTrans(ref inTrans))
@@ -536,7 +536,7 @@ using CLDBCommon;
                 string strTp = rtId;
                 string eventId = "8";
                 cRules oRule = abz(strTp, eventId, tId);
-                abu(oRule, rtId, rcId, ref delIds, ref saveResult, kk, yj.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
+                ExecRules(oRule, rtId, rcId, ref delIds, ref saveResult, kk, yj.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
             }
             if (!string.IsNullOrEmpty(picIds))
             {
@@ -547,7 +547,7 @@ using CLDBCommon;
                     // arguments.
                     if (rc != firstWiId)
                     {
-                        adg(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
+                        reverseCommit(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
                     }
                 }
             }
@@ -556,14 +556,14 @@ using CLDBCommon;
                 string[] arr = delPics.Split(',');
                 foreach (string rc in arr)
                 {
-                    adg(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
+                    reverseCommit(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
                     // Work items from delPics are also recorded in rcIds.
                     Pubfunc.f_appItemToList(rc, ref rcIds, ",", false);
                 }
             }
             if (!string.IsNullOrEmpty(firstWiId))
             {
-                adg(firstWiId, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, true, kk);
+                reverseCommit(firstWiId, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, true, kk);
                 // Sending back to the starter repeats from the rebuilt item until gyt gives no
                 // earlier one. The recursive call overwrites firstWiId only when it finds one, so
                 // newWiId ends as the earliest work item reached. Only gyt ends the recursion.
@@ -587,8 +587,8 @@ using CLDBCommon;
         private void RestoreSavedData(string rtId, string rcId, string kk, string firstWiId, int wfTId = 0)
         {
             // yq is the shared table list; it is replaced here and read by the loop below.
-            yq = abx(rtId);
-            abg(rtId, wfTId);
+            yq = GetRtTables(rtId);
+            SetLockAndHiddenInf(rtId, wfTId);
             bool copyPic = false;
             bool copyRelation = false;
             bool copyData = false;
@@ -668,9 +668,9 @@ using CLDBCommon;
                     ThrowError(iRepo.ErrInfo);
                 }
                 int tId = oWi.TId;
-                aba(rtId, uId, tId, false);
+                InitLockAndHiddenInf(rtId, uId, tId, false);
                 yn.dgs();
-                yq = abx(rtId);
+                yq = GetRtTables(rtId);
                 List<cy> flds = abm(rtId, ym.afj, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
@@ -735,7 +735,7 @@ using CLDBCommon;
                     {
                         return false;
                     }
-                    aeu(CESEnum_SyncQueueOp.Bak, st.db, rtId, arrrcId[i], arrId[i], datas, "", false, tId, "");
+                    InsertSyncQueue(CESEnum_SyncQueueOp.Bak, st.db, rtId, arrrcId[i], arrId[i], datas, "", false, tId, "");
                 }
                 succeeded = CommitTrans(ref inTrans);
                 aex(picsToDel, "", delIds + "," + picsToDel);
