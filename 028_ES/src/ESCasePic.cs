@@ -5,10 +5,188 @@ using CLDBCommon;
 
 /// <summary>
 /// Pictures (ES_CasePic) and links (ES_CaseLink) of cases, stored in the server database by their
-/// number, and their copies in a case's local tables case_pic / case_link.
+/// number, and their copies in a case's local tables case_pic / case_link (keyed by kk).
+/// Deletions made while a batch is open (cak) wait for ApplyDelete; EndBatch closes the batch and
+/// ClearBatch drops it.
 /// </summary>
 public class ESCasePic : BOSet
 {
+    private bool inBatch;
+    private readonly List<string> delRcIds = new List<string>();
+    private readonly List<ESRtField> delFlds = new List<ESRtField>();
+    private IDBAccessor localDba;
+
+    public ESCasePic()
+    {
+        Init_();
+    }
+
+    protected override void Init_()
+    {
+        this.SetMainTable("ES_CasePic", "", "", "", "", "");
+    }
+
+    private static string table(CESEnum_PicOrLink type)
+    {
+        return type == CESEnum_PicOrLink.eLink ? "ES_CaseLink" : "ES_CasePic";
+    }
+
+    private IDBAccessor local()
+    {
+        if (localDba == null) localDba = DBHelper.CreateDba2Local(m_sLocalDbKey, "");
+        return localDba;
+    }
+
+    /// <summary>Opens a batch; false when one is open already.</summary>
+    public bool cak()
+    {
+        if (inBatch) return false;
+        inBatch = true;
+        delRcIds.Clear();
+        delFlds.Clear();
+        return true;
+    }
+
+    /// <summary>Deletes the pictures and links of the cases (of one kind unless none), at once when immediate or no batch is open.</summary>
+    public void AddDelCases(string rcIds, bool immediate = false, string rtId = "", CESEnum_PicOrLink which = CESEnum_PicOrLink.none)
+    {
+        if (string.IsNullOrEmpty(rcIds)) return;
+        foreach (CESEnum_PicOrLink t in new[] { CESEnum_PicOrLink.ePic, CESEnum_PicOrLink.eLink })
+        {
+            if (which != CESEnum_PicOrLink.none && which != t) continue;
+            if (immediate || !inBatch) deleteRows(t, "RcId", rcIds);
+            else delRcIds.Add((int)t + "|" + rcIds);
+        }
+    }
+
+    /// <summary>Deletes the pictures and links stored for a field of every case.</summary>
+    public void AddDelCases(ESRtField f, bool immediate)
+    {
+        if (immediate || !inBatch) deleteField(f);
+        else delFlds.Add(f);
+    }
+
+    /// <summary>Runs the deletions the open batch has collected.</summary>
+    public void ApplyDelete()
+    {
+        foreach (string d in delRcIds)
+        {
+            string[] p = d.Split(new[] { '|' }, 2);
+            deleteRows((CESEnum_PicOrLink)int.Parse(p[0]), "RcId", p[1]);
+        }
+        foreach (ESRtField f in delFlds) deleteField(f);
+        delRcIds.Clear();
+        delFlds.Clear();
+    }
+
+    public void EndBatch()
+    {
+        inBatch = false;
+    }
+
+    public void ClearBatch()
+    {
+        delRcIds.Clear();
+        delFlds.Clear();
+        inBatch = false;
+    }
+
+    private void deleteField(ESRtField f)
+    {
+        foreach (CESEnum_PicOrLink t in new[] { CESEnum_PicOrLink.ePic, CESEnum_PicOrLink.eLink })
+        {
+            cESParams ps = new cESParams();
+            ps.SetInt(0, "RtfId", f.Id);
+            string sql = "delete from " + table(t) + " where RtfId=?";
+            if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+        }
+    }
+
+    private void deleteRows(CESEnum_PicOrLink type, string keyFld, string keys)
+    {
+        cESParams ps = new cESParams();
+        string sql = "delete from " + table(type) + " where " + keyFld + " in (" + inList(keys, ps) + ")";
+        if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+    }
+
+    /// <summary>
+    /// Copies the case's pictures or links into its local table under kk; their files go to
+    /// localPath (the kk work folder when empty), a link's file only with getFile.
+    /// </summary>
+    public void Db2Local_(CESEnum_PicOrLink type, string kk, string rcId, string localPath = "", string rtfIds = "", bool getFile = false,
+        bool withFile = false, bool keepOld = false, bool forExport = false)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        string sql = "select * from " + table(type) + " where RcId=?";
+        if (!string.IsNullOrEmpty(rtfIds) && rtfIds != "*") sql += " and RtfId in (" + rtfIds.Replace("'", "") + ")";
+        copyToLocal(type, kk, sql, ps, string.IsNullOrEmpty(localPath) ? DBHelper.GetKKWkDir(this.m_oConnState, kk) : localPath, getFile);
+    }
+
+    /// <summary>
+    /// Saves the pictures or links of the case's local table (kk) for the fields (fldIds, "*" for
+    /// all) into the server table; an existing case's are replaced unless ifAdd. map gets
+    /// name → number of each saved item.
+    /// </summary>
+    public void CaseSave(CESEnum_PicOrLink type, string kk, string rtId, string rcId, string fldIds, ESRtTables rtts,
+        ref Dictionary<string, string> map, bool ifAdd, bool tmp, bool withFile)
+    {
+        string localTable = type == CESEnum_PicOrLink.eLink ? "case_link" : "case_pic";
+        cESParams lp = new cESParams();
+        lp.SetText(0, "kk", kk);
+        string lsql = "select * from " + localTable + " where kk=?";
+        if (fldIds != "*" && !string.IsNullOrEmpty(fldIds)) lsql += " and rtfId in (" + fldIds.Replace("'", "") + ")";
+        IESRecordset rs = local().ExecQuery(lsql, lp);
+        if (rs == null) ThrowError(local().errDescription);
+        if (!ifAdd)
+        {
+            cESParams dp = new cESParams();
+            dp.SetText(0, "RcId", rcId);
+            string dsql = "delete from " + table(type) + " where RcId=?";
+            if (fldIds != "*" && !string.IsNullOrEmpty(fldIds)) dsql += " and RtfId in (" + fldIds.Replace("'", "") + ")";
+            if (!m_oDba.ExecSql(ref dsql, dp)) ThrowError(m_oDba.errDescription);
+        }
+        using (rs)
+        {
+            while (!rs.eof)
+            {
+                string no = rs.get_fieldsText("no");
+                string path = rs.get_fieldsText("path");
+                cESParams v = new cESParams();
+                v.SetText(0, "RcId", rcId);
+                v.SetText(1, "No", no);
+                v.SetText(2, "RtId", rtId);
+                v.SetInt(3, "RtfId", rs.get_fieldsInt("rtfId"));
+                v.SetText(4, "Name", rs.get_fieldsText("name"));
+                v.SetText(5, "Type", rs.get_fieldsText("type"));
+                v.SetInt(6, "Sh", rs.get_fieldsInt("sh"));
+                v.SetInt(7, "R", rs.get_fieldsInt("r"));
+                v.SetInt(8, "C", rs.get_fieldsInt("c"));
+                bool hasFile = withFile && !string.IsNullOrEmpty(path) && File.Exists(path);
+                string sql;
+                if (type == CESEnum_PicOrLink.eLink)
+                {
+                    v.SetText(9, "Display", rs.get_fieldsText("display"));
+                    v.SetText(10, "FileName", rs.get_fieldsText("fileName"));
+                    v.SetInt(11, "Rn", rs.get_fieldsInt("rn"));
+                    v.SetInt(12, "Cn", rs.get_fieldsInt("cn"));
+                    if (hasFile) v.SetBlob(13, "FileData", path);
+                    sql = "insert into ES_CaseLink (RcId,No,RtId,RtfId,Name,Type,Sh,R,C,Display,FileName,Rn,Cn" + (hasFile ? ",FileData" : "") + ") values (?,?,?,?,?,?,?,?,?,?,?,?,?" + (hasFile ? ",?" : "") + ")";
+                }
+                else
+                {
+                    v.SetInt(9, "W", rs.get_fieldsInt("w"));
+                    v.SetInt(10, "H", rs.get_fieldsInt("h"));
+                    if (hasFile) v.SetBlob(11, "Pic", path);
+                    sql = "insert into ES_CasePic (RcId,No,RtId,RtfId,Name,Type,Sh,R,C,W,H" + (hasFile ? ",Pic" : "") + ") values (?,?,?,?,?,?,?,?,?,?,?" + (hasFile ? ",?" : "") + ")";
+                }
+                if (!m_oDba.ExecSql(ref sql, v)) ThrowError(m_oDba.errDescription);
+                if (map != null) map[rs.get_fieldsText("name")] = no;
+                rs.MoveNext();
+            }
+        }
+    }
+
     /// <summary>
     /// Writes the numbered pictures into picPath, one file each named after its number; returns
     /// number (or name unless byNo) → file path. Numbers with no picture are left out.
@@ -48,47 +226,66 @@ public class ESCasePic : BOSet
         ClearErr();
         try
         {
-            string dir = DBHelper.GetKKWkDir(this.m_oConnState, kk);
+            this.localDba = localDba;
+            CESEnum_PicOrLink type = isPic ? CESEnum_PicOrLink.ePic : CESEnum_PicOrLink.eLink;
             cESParams ps = new cESParams();
-            string table = isPic ? "ES_CasePic" : "ES_CaseLink";
-            IESRecordset rs = m_oDba.ExecQuery("select * from " + table + " where No in (" + inList(nos, ps) + ")", ps);
-            if (rs == null) ThrowError(m_oDba.errDescription);
-            using (rs)
-            {
-                while (!rs.eof)
-                {
-                    string no = rs.get_fieldsText("No");
-                    string path = "";
-                    bool isNull = false;
-                    if (isPic || getLinkFile)
-                    {
-                        path = Path.Combine(dir, no + "." + rs.get_fieldsText("Type"));
-                        if (!rs.ReadBlobToFile(isPic ? "Pic" : "FileData", path, ref isNull) || isNull) path = "";
-                    }
-                    cESParams v = new cESParams();
-                    v.SetText(0, "kk", kk);
-                    v.SetText(1, "no", no);
-                    v.SetText(2, "name", rs.get_fieldsText("Name"));
-                    v.SetText(3, "type", rs.get_fieldsText("Type"));
-                    v.SetText(4, "path", path);
-                    string sql = isPic
-                        ? "insert into case_pic (kk,no,state,name,type,path) values (?,?,0,?,?,?)"
-                        : "insert into case_link (kk,no,state,name,type,path,display,fileName) values (?,?,0,?,?,?,?,?)";
-                    if (!isPic)
-                    {
-                        v.SetText(5, "display", rs.get_fieldsText("Display"));
-                        v.SetText(6, "fileName", rs.get_fieldsText("FileName"));
-                    }
-                    if (!localDba.ExecSql(ref sql, v)) ThrowError(localDba.errDescription);
-                    rs.MoveNext();
-                }
-            }
+            copyToLocal(type, kk, "select * from " + table(type) + " where No in (" + inList(nos, ps) + ")", ps,
+                DBHelper.GetKKWkDir(this.m_oConnState, kk), getLinkFile);
             return true;
         }
         catch (Exception ex)
         {
             SetErr(ex);
             return false;
+        }
+    }
+
+    private void copyToLocal(CESEnum_PicOrLink type, string kk, string sql, cESParams ps, string dir, bool getLinkFile)
+    {
+        bool isPic = type != CESEnum_PicOrLink.eLink;
+        IESRecordset rs = m_oDba.ExecQuery(sql, ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        using (rs)
+        {
+            while (!rs.eof)
+            {
+                string no = rs.get_fieldsText("No");
+                string path = "";
+                bool isNull = false;
+                if (isPic || getLinkFile)
+                {
+                    Directory.CreateDirectory(dir);
+                    path = Path.Combine(dir, no + "." + rs.get_fieldsText("Type"));
+                    if (!rs.ReadBlobToFile(isPic ? "Pic" : "FileData", path, ref isNull) || isNull) path = "";
+                }
+                cESParams v = new cESParams();
+                v.SetText(0, "kk", kk);
+                v.SetText(1, "no", no);
+                v.SetText(2, "name", rs.get_fieldsText("Name"));
+                v.SetText(3, "type", rs.get_fieldsText("Type"));
+                v.SetText(4, "path", path);
+                v.SetInt(5, "rtfId", rs.get_fieldsInt("RtfId"));
+                v.SetInt(6, "sh", rs.get_fieldsInt("Sh"));
+                v.SetInt(7, "r", rs.get_fieldsInt("R"));
+                v.SetInt(8, "c", rs.get_fieldsInt("C"));
+                string lsql;
+                if (isPic)
+                {
+                    v.SetInt(9, "w", rs.get_fieldsInt("W"));
+                    v.SetInt(10, "h", rs.get_fieldsInt("H"));
+                    lsql = "insert into case_pic (kk,no,state,name,type,path,rtfId,sh,r,c,w,h) values (?,?,0,?,?,?,?,?,?,?,?,?)";
+                }
+                else
+                {
+                    v.SetText(9, "display", rs.get_fieldsText("Display"));
+                    v.SetText(10, "fileName", rs.get_fieldsText("FileName"));
+                    v.SetInt(11, "rn", rs.get_fieldsInt("Rn"));
+                    v.SetInt(12, "cn", rs.get_fieldsInt("Cn"));
+                    lsql = "insert into case_link (kk,no,state,name,type,path,rtfId,sh,r,c,display,fileName,rn,cn) values (?,?,0,?,?,?,?,?,?,?,?,?,?,?)";
+                }
+                if (!local().ExecSql(ref lsql, v)) ThrowError(local().errDescription);
+                rs.MoveNext();
+            }
         }
     }
 

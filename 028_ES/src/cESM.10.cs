@@ -161,13 +161,13 @@ public partial class cESM : BaseDBOperator {
 			// The picture/link cleanup is queued inside the transaction, and cbp/cai run only
 			// after a successful commit; caj in finally runs on every path.
 			zj.cak();
-			zj.caf(rcIds, false, "", CESEnum_PicOrLink.none);
+			zj.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
 
 			bool committrans = CommitTrans(ref result);
 			//提交事务成功
 			if (committrans) {
-				zj.cbp();
-				zj.cai();
+				zj.ApplyDelete();
+				zj.EndBatch();
 			}
 			return committrans;
 		} catch (Exception e) {
@@ -176,7 +176,7 @@ public partial class cESM : BaseDBOperator {
 			return false;
 		} finally {
 			this.EndTrans(result);
-			zj.caj();
+			zj.ClearBatch();
 		}
 	}
 
@@ -327,7 +327,7 @@ public partial class cESM : BaseDBOperator {
 			this.SetErr(e);
 			return false;
 		} finally {
-			this.zj.cai();
+			this.zj.EndBatch();
 		}
 		return true;
 	}

@@ -784,7 +784,7 @@ public partial class cESM: BaseDBOperator
 
     Dictionary<string, bool> zg = new Dictionary<string, bool>();
 
-    ESCasePic casePic = new ESCasePic();
+    ESCasePic zj = new ESCasePic();
 
     /// <summary>
     /// One group of records written as one case: grpKey is the group's key; ss1 the record id,
@@ -846,6 +846,9 @@ public partial class cESM: BaseDBOperator
         }
     }
     private DelState zi = new DelState();
+
+    /// <summary>Id of the PerFormance counter of the running case operation.</summary>
+    private string zk = "";
 
     private class TabInfo
     {

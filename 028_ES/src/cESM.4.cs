@@ -459,7 +459,7 @@ public partial class cESM : BaseDBOperator
             else
             {
                 Dictionary<string, String> maps = new Dictionary<string, string>();
-                zj.cao(eType, cjId, display, fileName, "*", GetRtTables(display), ref maps, true, false, false);
+                zj.CaseSave(eType, cjId, display, fileName, "*", GetRtTables(display), ref maps, true, false, false);
             }
             sql = "delete from {0} where kk='{1}'";
             sql = string.Format(sql, tableName, cjId);
@@ -824,12 +824,12 @@ public partial class cESM : BaseDBOperator
             }
             this.InsertSyncQueue(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
             this.ade(this.yr);
-            this.zj.caf(rcIds_parallel_all, false, "");
+            this.zj.AddDelCases(rcIds_parallel_all, false, "");
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)
             {
-                this.zj.cbp();
-                this.zj.cai();
+                this.zj.ApplyDelete();
+                this.zj.EndBatch();
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
                 if (this.adt())
                 {

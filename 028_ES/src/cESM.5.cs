@@ -31,13 +31,13 @@ using CLDBCommon;
             if (string.IsNullOrEmpty(rcIds)) return true;
             if (!inTrans)
             {
-                AddCheckStyle();
-                SetNewFilter();
-                CheckTrailDir();
+                adb();
+                ada();
+                acz();
             }
-            ESRtTables rts = getRtClass(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTableRepo esrep = new ESRtTableRepo();
-            cRules cls = getRuleClass(rtId, 2.ToString(), 0);
+            cRules cls = GetCachedRules(rtId, 2.ToString(), 0);
 
             ESStdAutoIdRepo rcIdRep = new ESStdAutoIdRepo();
             rcIdRep.Connect(m_oConnState, "", "");
@@ -198,9 +198,9 @@ using CLDBCommon;
             if (string.IsNullOrEmpty(rcIds)) return true;
             if (!inTrans)
             {
-                CheckTrailDir();
+                acz();
             }
-            ESRtTables rts = getRtClass2(rtId);
+            ESRtTables rts = GetWordRtTables(rtId);
             ESRtTableRepo esrep = new ESRtTableRepo();
 
             string ft = "";
@@ -435,10 +435,10 @@ using CLDBCommon;
                 // yr is packed once after the reversal, so it is cleared first to avoid packing
                 // rules left from an earlier call.
                 yr.Clear();
-                SetNewFilter();
+                ada();
                 // The return value decides whether the zj batch is applied on success and cleared
                 // on failure.
-                singleStep = CheckTrailDir();
+                singleStep = acz();
                 BeginTrans(ref flag);
                 if (undoAllNextSteps)
                 {
@@ -528,7 +528,7 @@ using CLDBCommon;
             int piTmpId = wi.TId;
             string piTmpName = wi.TName;
             // Delete rules are loaded for the work item's template id.
-            cRules li = getRuleClass(rtId, 2.ToString(), piTmpId);
+            cRules li = GetCachedRules(rtId, 2.ToString(), piTmpId);
             getDelQry(li, rtId, rcId, ref delWiIds, ref saveResult, propertyce, yj.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
 
             //将缓存转储修改规则的计算表达式删除,保证下次签名生成时刷新生效
@@ -762,8 +762,8 @@ using CLDBCommon;
         public bool CaseOpen(ref cOpenResult result, string rcId, bool readOnly, string wiId = "", bool noCheckAuth = false, bool noError = false, bool getFile = false, string localPath = "", bool onlyShowCompletedFlds = false, bool IgnoreNfsErr = false, bool enableShareDoc = false, bool forExport = false)
         {
             this.ClearErr();
-            this.AddCheckStyle();
-            SetNewFilter();
+            this.adb();
+            ada();
             // A user id of 0 is refused unless authorization checks are turned off.
             if ((!noCheckAuth) && this.yj.UserId == 0) ThrowError( 53168);
             // The counter started here is closed in the finally block with the record's rtId, so
@@ -816,7 +816,7 @@ using CLDBCommon;
                 // tables.
                 if (ked2)
                 {
-                    ESRtTables rts = getRtClass(rch.RtId);
+                    ESRtTables rts = GetRtTables(rch.RtId);
                     kedTmp = "";
 
                     foreach (ESRtTable trg in rts)
@@ -889,7 +889,7 @@ using CLDBCommon;
                     // starts.
                     if (enableShareDoc || rch.Opened == false || (rch.Opened == true && ked == true))
                     {
-                        if (!Open(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
+                        if (!adp(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
                     }
                 }
                 this.BeginTrans(ref fa);
@@ -903,14 +903,14 @@ using CLDBCommon;
                 string ky = "";
                 cTmpRepo rep2 = new cTmpRepo();
                 rep2.Connect(this.m_oConnState, "");
-                rep2.getModel(yn, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
+                rep2.PrepareLocalTemplate(yn, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
                 yn.Close();
                 // An edit open loads edit authorization and locked fields; a read-only open loads
                 // all authorization data.
                 if (!readOnly)
                 {
-                    loadAuthDataForEdit(kh, this.yj.UserId, result.wftId,true);
-                    result.lockFlds = cAuthForEditSingle(kh, this.ym.afj);
+                    InitLockAndHiddenInf(kh, this.yj.UserId, result.wftId,true);
+                    result.lockFlds = GetLockedFlds(kh, this.ym.afj);
                 }
                 else
                 {
@@ -918,7 +918,7 @@ using CLDBCommon;
                     this.ym.AuthData = loadAuthData(kh, "*");
                     this.SetAuthData();
                 }
-                result.hideFlds = cAuthDataForEdit(kh, this.yj.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
+                result.hideFlds = GetHiddenFlds(kh, this.yj.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
                 if (DBHelper.NeedDownLoadXlsFile(m_oConnState))
                 {
                     string jfilename = ki + "." + kt;
@@ -926,7 +926,7 @@ using CLDBCommon;
                     // The stored file may come back under another name through jfilename, so the
                     // path is rebuilt. Without a stored file, the template from getModel is copied
                     // in its place.
-                    if(DownLoadRepCaseFile(kh, rcId, ref jfilename, fb))
+                    if(adj(kh, rcId, ref jfilename, fb))
                     {
                         jfilepath = fb + Path.DirectorySeparatorChar + jfilename;
                         result.withFile = true;
@@ -942,13 +942,13 @@ using CLDBCommon;
 
                 // The work item id is recorded for the download only when temp-saved data was
                 // found.
-                addToDownLoadList(ki, kh, rcId, ked2 ? wiId : "", false, false);
+                adk(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
                 if (!readOnly && !string.IsNullOrEmpty(ym.afj))
                 {
-                    createRelativeFld(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    abk(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
-                creAuthData(result.rtId, result.kk);
+                abp(result.rtId, result.kk);
 
                 // Picture and link failures set nfsErr and abort the open unless IgnoreNfsErr is
                 // set. The link copy never passes forExport.

@@ -707,13 +707,13 @@ public partial class cESM : BaseDBOperator
             // caller.
             if (!isCaxForm)
             {
-                // If the commit step fails after zj.cak began, zj.caj is called before returning
+                // If the commit step fails after zj.cak began, zj.ClearBatch is called before returning
                 // false.
                 if (!adu(ref flag2, kk))
                 {
                     if (flag)
                     {
-                        zj.caj();
+                        zj.ClearBatch();
                     }
                     return false;
                 }
@@ -723,8 +723,8 @@ public partial class cESM : BaseDBOperator
                 }
                 if (flag)
                 {
-                    zj.cbp();
-                    zj.cai();
+                    zj.ApplyDelete();
+                    zj.EndBatch();
                 }
                 List<ESRtField> stdAutoIdFlds = yq.GetStdAutoIdFlds();
                 eSStdAutoIdRepo.FreeUsed_(stdAutoIdFlds, rcId, flag3);
@@ -790,7 +790,7 @@ public partial class cESM : BaseDBOperator
             CesDebug.UnitTest_DEBUG("cESM.CaseSave ex:" + ex.ToString(), "ces_cax_log.txt");
             if (flag)
             {
-                zj.caj();
+                zj.ClearBatch();
             }
             RollbackTrans(ref flag2);
             return false;
@@ -844,14 +844,14 @@ public partial class cESM : BaseDBOperator
             {
                 aex(wiIds, wiIds);
             }
-            zj.cbp();
-            zj.cai();
+            zj.ApplyDelete();
+            zj.EndBatch();
             return true;
         }
         catch (Exception ex)
         {
             SetErr("Error in cESM.CaseSave: " + ex.Message);
-            zj.caj();
+            zj.ClearBatch();
             return false;
         }
         finally

@@ -124,12 +124,12 @@ public partial class cESM : BaseDBOperator
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(localDba);
             bool tmpFlag = tmpRepo.bee(rtId);
-            zj.cao(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
+            zj.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
         }
 
         if (hasLink)
         {
-            zj.cao(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, false, true);
+            zj.CaseSave(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, false, true);
         }
 
         if (hasSpecial)
@@ -742,14 +742,14 @@ public partial class cESM : BaseDBOperator
 
             PackDeletedRules(yr);
 
-            zj.caf(sRcIds);
+            zj.AddDelCases(sRcIds);
 
             if (CommitTrans(ref bInTrans))
             {
                 if (btmpData)
                 {
-                    zj.cbp();
-                    zj.cai();
+                    zj.ApplyDelete();
+                    zj.EndBatch();
                 }
 
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
@@ -772,7 +772,7 @@ public partial class cESM : BaseDBOperator
             SetErr("Error in cESM.RepearWorkItem: " + e.Message);
             if (btmpData)
             {
-                zj.caj();
+                zj.ClearBatch();
             }
 
             return false;

@@ -436,9 +436,9 @@ using System.Collections.Generic;
                     if (hasPics)
                     {
                         // 上传图片
-                        zj.cbp();
+                        zj.ApplyDelete();
                         // 同步图片
-                        zj.cai();
+                        zj.EndBatch();
                     }
                 }
                 return ok;

@@ -463,15 +463,15 @@ using CLDBCommon;
                     }
                 }
                 PackDeletedRules(yr);
-                zj.caf(picsToDel, false, "", CESEnum_PicOrLink.none);
+                zj.AddDelCases(picsToDel, false, "", CESEnum_PicOrLink.none);
 
                 if (CommitTrans(ref inTrans))
                 {
                     //事务提交后才处理图片
                     if (bSendPic)
                     {
-                        zj.cbp();
-                        zj.cai();
+                        zj.ApplyDelete();
+                        zj.EndBatch();
                     }
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopUntreadWi);
                     // Skipped while dba.inTrans is set; BatchBackWorkItem makes its own aex call
@@ -601,11 +601,11 @@ using CLDBCommon;
                 typeId = ym.afj;
                 if (copyPic)
                 {
-                    zj.cao(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
+                    zj.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
                 }
                 if (copyRelation)
                 {
-                    zj.cao(CESEnum_PicOrLink.eLink, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
+                    zj.CaseSave(CESEnum_PicOrLink.eLink, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
                 }
             }
 

@@ -222,7 +222,7 @@ using ESBasic;
                 zj.cak();
                 foreach (ESRtField f in picFlds)
                 {
-                    zj.caf(f, true);
+                    zj.AddDelCases(f, true);
                 }
 
                 ESDBIndexs idxs = new ESDBIndexs();
@@ -305,14 +305,14 @@ using ESBasic;
                     }
                 }
 
-                zj.cai();
+                zj.EndBatch();
 
                 return bCommited;
             }
             catch (Exception ex)
             {
                 SetErr("Error in ESM.SaveFlds: " + ex.Message, CESEnum_ErrType.Customed, "");
-                zj.caj();
+                zj.ClearBatch();
                 return false;
             }
             finally
