@@ -187,6 +187,33 @@ public class ESCasePic : BOSet
         }
     }
 
+    /// <summary>Copies the pictures or links of case fromRcId to case rcId of template rtId, each under a new number.</summary>
+    public void cbe(string fromRcId, string rcId, string rtId, string sha, CESEnum_PicOrLink kind)
+    {
+        string t = table(kind);
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", fromRcId);
+        IESRecordset rs = m_oDba.ExecQuery("select No from " + t + " where RcId=?", ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        List<string> nos = new List<string>();
+        using (rs)
+        {
+            while (!rs.eof) { nos.Add(rs.get_fieldsText("No")); rs.MoveNext(); }
+        }
+        string cols = kind == CESEnum_PicOrLink.eLink ? "RtfId,Name,Type,Sh,R,C,Display,FileName,Rn,Cn,FileData" : "RtfId,Name,Type,Sh,R,C,W,H,Pic";
+        foreach (string no in nos)
+        {
+            string newNo = DBHelper.GetSysId_s(m_oDba, kind == CESEnum_PicOrLink.eLink ? CESEnum_SysId.SysIdLinkNo : CESEnum_SysId.SysIdPicNo);
+            cESParams v = new cESParams();
+            v.SetText(0, "RcId", rcId);
+            v.SetText(1, "No", newNo);
+            v.SetText(2, "RtId", rtId);
+            v.SetText(3, "OldNo", no);
+            string sql = "insert into " + t + " (RcId,No,RtId," + cols + ") select ?,?,?," + cols + " from " + t + " where No=?";
+            if (!m_oDba.ExecSql(ref sql, v)) ThrowError(m_oDba.errDescription);
+        }
+    }
+
     /// <summary>
     /// Writes the numbered pictures into picPath, one file each named after its number; returns
     /// number (or name unless byNo) → file path. Numbers with no picture are left out.

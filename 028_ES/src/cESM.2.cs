@@ -633,7 +633,7 @@ public partial class cESM : BaseDBOperator {
                 {
                     cWorkItemRepo WIRepo = new cWorkItemRepo();
                     WIRepo.Connect(m_oDba);
-                    WIRepo.hhs(wiId, sesId, ref checkBycurrentUser);
+                    WIRepo.getWiReadOnlyOrCheckedOut(wiId, sesId, ref checkBycurrentUser);
                 }
                 return true;
             }

@@ -719,7 +719,7 @@ public partial class cESM : BaseDBOperator
         string rcIds_parallel_all = rcIds;
         cWorkItemRepo rp = new cWorkItemRepo();
         rp.JoinTrans(this);//共通事务纳入
-        rp.hhz(rcIds, ref rcIds_parallel_all);
+        rp.getLinkedRcIds(rcIds, ref rcIds_parallel_all);
         #region - 批处理 -
         //是否启用事务
         bool bTheTransIsOk = false;
@@ -776,9 +776,9 @@ public partial class cESM : BaseDBOperator
         string rcIds_parallel_all = rcId;
         cWorkItemRepo cwir = new cWorkItemRepo();
         cwir.JoinTrans(this);
-        cwir.hhz(rcId, ref rcIds_parallel_all);
+        cwir.getLinkedRcIds(rcId, ref rcIds_parallel_all);
         //连续进行变迁曲线的处理
-        cwir.hia(rcIds_parallel_all, ref rcIds_parallel_all);
+        cwir.getParallelRcIds(rcIds_parallel_all, ref rcIds_parallel_all);
 
         if (!inTrans)
         {
@@ -861,7 +861,7 @@ public partial class cESM : BaseDBOperator
         cWorkItemRepo cwr = new cWorkItemRepo();
         cwr.JoinTrans(this);
         cWorkItems wis = new cWorkItems();
-        cwr.hhy(Id, ref rcId, ref wis);
+        cwr.getRcWorkItems(Id, ref rcId, ref wis);
         if (wis.Count == 0)
         {
             return;

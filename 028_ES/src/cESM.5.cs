@@ -793,7 +793,7 @@ using CLDBCommon;
                 {
 
                     // Same pattern: 53114 for a read-only open, 53115 for an edit open.
-                    if (!wiRep.getOne(wiId, this.yj.UserId, readOnly, ref wi)) ThrowError(53114 + (readOnly ? 0 : 1));
+                    if (!wiRep.getCheckOutWi(wiId, this.yj.UserId, readOnly, ref wi)) ThrowError(53114 + (readOnly ? 0 : 1));
                 }
                 else
                 {
@@ -978,7 +978,7 @@ using CLDBCommon;
 
                  if (ked) {
                     wiRep.JoinTrans(this);
-                    if (!wiRep.TempSavedRcid(wiId, this.yj.UserId))
+                    if (!wiRep.setWiOpened(wiId, this.yj.UserId))
                     {                        
                         this.ThrowError(wiRep.ErrDescription);
                     }

@@ -106,7 +106,7 @@ public partial class cESM : BaseDBOperator
         if (step != 0 && !string.IsNullOrEmpty(wiId))
         {
             cWorkItemRepo wiRepo = new cWorkItemRepo();
-            wiRepo.Connect(m_oDba); wiRepo.hik(step, wiId);
+            wiRepo.Connect(m_oDba); wiRepo.setWorkItemNextWiCompNums(step, wiId);
         }
 
         if (!ifTmpSave && !SyncQueueImport)
@@ -703,7 +703,7 @@ public partial class cESM : BaseDBOperator
 
             cWorkItemRepo cwirepo = new cWorkItemRepo();
             cwirepo.JoinTrans(this);
-            cWorkItem cwi = cwirepo.hib(wiId);
+            cWorkItem cwi = cwirepo.getWorkItem(wiId);
             if (cwi == null)
             {
                 ThrowError(cwirepo.ErrInfo);
@@ -813,7 +813,7 @@ public partial class cESM : BaseDBOperator
 
         cWorkItemRepo cwirepo = new cWorkItemRepo();
         cwirepo.JoinTrans(this);
-        cwirepo.hih(wi, ref delWiIds);
+        cwirepo.deleteWorkItem(wi, ref delWiIds);
 
         //重复提交前清空子表中案件关联的子表数据YQC-1884
         cRepCaseRepo ferepo = new cRepCaseRepo();

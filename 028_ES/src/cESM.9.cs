@@ -612,7 +612,7 @@ public partial class cESM : BaseDBOperator
 
                 cWorkItemRepo objWIRep = new cWorkItemRepo();
                 objWIRep.Connect(objConnState);
-                cWorkItems objWIs = objWIRep.hjb();
+                cWorkItems objWIs = objWIRep.getNormalWiUnReadOrComLst();
                 if (objWIs == null)
                 {
                     SetErr(objWIRep.ErrInfo);
@@ -626,7 +626,7 @@ public partial class cESM : BaseDBOperator
 
                 cProcInstRepo objProcInstRep = new cProcInstRepo();
                 objProcInstRep.Connect(objConnState);
-                if (!objProcInstRep.haj(objWIs))
+                if (!objProcInstRep.SendDeadlineNotices(objWIs))
                 {
                     sErrInfo += "(" + objConnState.db + "," + objProcInstRep.ErrNumber.ToString() + ")" + objProcInstRep.ErrDescription + "\n";
                     continue;
@@ -955,7 +955,7 @@ public partial class cESM : BaseDBOperator
             {
                 cWorkItemRepo objWIR = new cWorkItemRepo();
                 objWIR.JoinTrans(this);
-                objWIR.hiv(wiIds, ignoreSesId);
+                objWIR.deleteWis(wiIds, ignoreSesId);
             }
             // Reserved automatic ids are freed only when session checks are ignored. They are
             // freed under the current session id.

@@ -241,6 +241,15 @@ public class cRepCaseRepo : BOSet
         if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
     }
 
+    /// <summary>Before a case is submitted again (its work item undone) it is set back to state 0.</summary>
+    public void sd(string rcId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RcId", rcId);
+        MainTable.SetFldValue("State", 0);
+        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+    }
+
     /// <summary>After a template's data is deleted its cases are no longer open.</summary>
     public void se(string rtId)
     {

@@ -515,7 +515,7 @@ using System.Security.Cryptography;
                     wiR.Connect(m_oConnState);
                     // The work item call may set ifReadOnly. Without a work item, the caller's
                     // value is used.
-                    if (!wiR.hiz(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
+                    if (!wiR.validWiOpen(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
                     {
                         ThrowError(wiR.ErrInfo);
                     }

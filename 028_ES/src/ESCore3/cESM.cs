@@ -372,7 +372,7 @@ using CLDBCommon;
         {
             cWorkItemRepo repo = new cWorkItemRepo();
             repo.Connect(m_oConnState, "", "");
-            return repo.hja(tId, wiIds, userId, ref rcId, order);
+            return repo.getOneTodoWorkItem(tId, wiIds, userId, ref rcId, order);
         }
 
         /// <summary>
@@ -662,7 +662,7 @@ using CLDBCommon;
                 cWorkItemRepo iRepo = new cWorkItemRepo();
                 iRepo.Connect(m_oDba);
                 // The step id of the first work item is used for the whole batch.
-                cWorkItem oWi = iRepo.hib(arrId[0]);
+                cWorkItem oWi = iRepo.getWorkItem(arrId[0]);
                 if (oWi == null)
                 {
                     ThrowError(iRepo.ErrInfo);

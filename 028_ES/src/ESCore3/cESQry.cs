@@ -1164,7 +1164,8 @@ namespace ESCore3
     public class cTmpRmd : cESQry
     {
         public int RmdId;
-        internal int bgl;
+        internal int OldRmdId;
+        internal int OldTaskId;
         public int TaskId;
         public int TriggerType;
 
@@ -1181,7 +1182,7 @@ namespace ESCore3
         internal override void __n280381b4c8703632d91e387f()
         {
 
-            this.bgl = this.RmdId;
+            this.OldRmdId = this.RmdId;
             this.ExistsInDB = true;
 
         }
@@ -1257,7 +1258,7 @@ namespace ESCore3
         }
 
         public String RmdName = "";
-        internal String bgm = "";
+        internal String OldRmdName = "";
 
         public String RtId = "";
         public String Cond = "";
