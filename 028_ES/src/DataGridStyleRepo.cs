@@ -90,7 +90,7 @@ public class  DataGridStyleRepo:BOSet
     {
         // The original id is passed with the value. Save sets both to the id of the active row
         // before an update.
-        MainTable.SetFldValue("sId", style.Id, style._origId, rowNo);//样式ID
+        MainTable.SetFldValue("sId", style.Id, style.OriginalId, rowNo);//样式ID
         MainTable.SetFldValue("sName", style.Name, rowNo);//样式名称
         // builtIn is always written as 0, both as value and original. Every row saved through here
         // counts as a custom style that ToResume deletes.
@@ -147,7 +147,7 @@ public class  DataGridStyleRepo:BOSet
         // row.
         item.Id = MainTable.GetFldValue<int>("sId", rowNo);
         item.ExistsInDB = true;
-        item._origId = item.Id;
+        item.OriginalId = item.Id;
         item.Name = MainTable.GetFldValue<string>("sName", rowNo);//样式名称
 
         item.TitBackColor = MainTable.GetFldValue<string>("TitBackColor", rowNo);//标题背景色
@@ -225,7 +225,7 @@ public class  DataGridStyleRepo:BOSet
             else
             {
                 style.Id = MainTable.GetFldValue<int>("SId", 0);
-                style._origId = style.Id;
+                style.OriginalId = style.Id;
                 style.Name = "defineSelf";//编辑一定为用户自定义
                 UpdateStyleSave(style);
             }

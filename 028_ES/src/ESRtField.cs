@@ -6,7 +6,7 @@ public class ESRtField : BOItem
 {
     ESRtFldStds _FldStdList = new ESRtFldStds();
     ESRtFldLinks _FldLinks = new ESRtFldLinks();
-    ESDBField     _DBField = new ESDBField();
+    internal ESDBField _DBField = new ESDBField();
     ESRtFldPropBinds _PropBinds = new ESRtFldPropBinds();
 
     public int DtId

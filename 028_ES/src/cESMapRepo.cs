@@ -82,7 +82,7 @@ public class cESMapRepo : cBORepo
         // The map row shares its id with the base object's ObjId, which is what the cascading
         // foreign key relies on.
         b.MapId = b.BaseObj.ObjId;
-        maptable.SetFldValue("mapId", b.MapId, b.HkmMapId, pos);
+        maptable.SetFldValue("mapId", b.MapId, b.OrgMapId, pos);
         maptable.SetFldValue("mapName", b.MapName, pos, false);
         maptable.SetFldValue("BGColor", b.BGColor, pos, false);
         maptable.SetFldValue("BGImg", b.BGImg, pos, false);
@@ -130,7 +130,7 @@ public class cESMapRepo : cBORepo
     {
         BOTable maptable = SubTable("ES_FuncMap");
 
-        maptable.SetFldValue("mapId", map.MapId, map.HkmMapId, pos);
+        maptable.SetFldValue("mapId", map.MapId, map.OrgMapId, pos);
         maptable.SetFldValue("mapName", map.MapName, pos, false);
     }
     private void SetNode(int mapId, cESMapNode mapNode, int pos = 0)
@@ -142,7 +142,7 @@ public class cESMapRepo : cBORepo
         mapNode.NodeId = sysId;
 
         nodetable.SetFldValue("mapId", mapId, pos, false);
-        nodetable.SetFldValue("nodeId", mapNode.NodeId, mapNode.HkmNodeId, pos);
+        nodetable.SetFldValue("nodeId", mapNode.NodeId, mapNode.orgNodeId, pos);
         nodetable.SetFldValue("nodeName", mapNode.NodeName, pos, false);
         nodetable.SetFldValue("op", mapNode.Op, pos, false);
         nodetable.SetFldValue("objId", mapNode.ObjId, pos, false);
@@ -181,7 +181,7 @@ public class cESMapRepo : cBORepo
         map.MapId = mapTable.GetFldValue<int>("mapId", pos);
         // The Hkm ids hold the loaded key, which is passed alongside the current id when the row
         // is written back.
-        map.HkmMapId = map.MapId;
+        map.OrgMapId = map.MapId;
         map.MapName = mapTable.GetFldValue<string>("mapName", pos);
         map.BGColor = mapTable.GetFldValue<int>("BGColor", pos);
 
@@ -248,7 +248,7 @@ public class cESMapRepo : cBORepo
         mapNode.ExistsInDB = true;
 
         mapNode.NodeId = nodeTable.GetFldValue<int>("nodeId", pos);
-        mapNode.HkmNodeId = mapNode.NodeId;
+        mapNode.orgNodeId = mapNode.NodeId;
         mapNode.NodeName = nodeTable.GetFldValue<string>("nodeName", pos);
         mapNode.Op = (CESEnum_NodeOpType)(nodeTable.GetFldValue<int>("op", pos));
         mapNode.ObjId = nodeTable.GetFldValue<int>("objId", pos);
@@ -279,7 +279,7 @@ public class cESMapRepo : cBORepo
         BOTable lineTable = SubTable("ES_MapLine");
 
         mapLine.MapId = lineTable.GetFldValue<int>("mapId", pos);
-        mapLine.HkmMapId = mapLine.MapId;
+        mapLine.OrgMapId = mapLine.MapId;
         // Field names are read here with different letter case than they were registered in Init_.
         mapLine.LineKey = lineTable.GetFldValue<string>("LineKey", pos);
         mapLine.hkmLineKey = mapLine.LineKey;
@@ -349,7 +349,7 @@ public class cESMapRepo : cBORepo
 
             BOTable mapTable = SubTable("ES_FuncMap");
 
-            mapTable.SetFldValue("mapId", map.MapId, map.HkmMapId, 0);
+            mapTable.SetFldValue("mapId", map.MapId, map.OrgMapId, 0);
             mapTable.SetFldValue("mapName", map.MapName, 0, false);
             mapTable.SetFldValue("BGColor", map.BGColor, 0, false);
             mapTable.SetFldValue("BGImg", map.BGImg, 0, false);

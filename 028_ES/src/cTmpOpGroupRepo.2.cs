@@ -53,11 +53,11 @@ public class cTmpOpGroupRepo : BOSet
        boMain.OpGroupId = MainTable.GetFldValue<int>("OpGroupId", i);
        // The loaded id and name are kept as the old values. SetBoMain passes the old id to address
        // the stored row, and CheckUnique skips its query while the name is unchanged.
-       boMain.m_old_OpGroupId = boMain.OpGroupId;
+       boMain.m_iOldOpGroupId = boMain.OpGroupId;
 	   // Marks the group as loaded, so Save updates it instead of inserting it.
 	   boMain.ExistsInDB = true;
        boMain.OpGroupName = MainTable.GetFldValue<string>("OpGroupName", i);
-       boMain.m_old_OpGroupName = boMain.OpGroupName;
+       boMain.m_sOldOpGroupName = boMain.OpGroupName;
        boMain.RunType = MainTable.GetFldValue<int>("RunType", i);
        boMain.FormOp = MainTable.GetFldValue<string>("FormOp", i);
        boMain.RtId = MainTable.GetFldValue<string>("RtId", i);
@@ -97,7 +97,7 @@ public class cTmpOpGroupRepo : BOSet
 	
 	private void SetBoMain(cTmpOpGroup boMain, int i=0)
 	{
-       this.MainTable.SetFldValue("OpGroupId", boMain.OpGroupId, boMain.m_old_OpGroupId, i);
+       this.MainTable.SetFldValue("OpGroupId", boMain.OpGroupId, boMain.m_iOldOpGroupId, i);
        this.MainTable.SetFldValue("OpGroupName", boMain.OpGroupName, i);
        this.MainTable.SetFldValue("RunType", boMain.RunType, i);
        this.MainTable.SetFldValue("FormOp", boMain.FormOp, i);
@@ -254,7 +254,7 @@ public class cTmpOpGroupRepo : BOSet
         {
             // A name that is unchanged since loading is not checked again. Otherwise any group
             // with the same name under the same RtId fails the check.
-            if (tmpOpGroup.OpGroupName != tmpOpGroup.m_old_OpGroupName)
+            if (tmpOpGroup.OpGroupName != tmpOpGroup.m_sOldOpGroupName)
             {
                 this.ClearValuesAndFilter();
                 this.MainTable.SetFilter("OpGroupName", tmpOpGroup.OpGroupName);

@@ -51,6 +51,9 @@ namespace CLDBCommon
             set { this.No = value; }
         }
 
+        /// <summary>RtNo as loaded, to see whether it changed before a save.</summary>
+        internal string RtNo_0 = "";
+
         /// <summary>
         /// 模版名称(Name  不是TEXT)
         /// </summary>

@@ -46,7 +46,7 @@ namespace CLDBESCore_X64
             set { dbTable.Id = value; }
         }
         ///<summary>Id of the underlying database table as last saved</summary>
-        internal System.Int32 hlu
+        internal System.Int32 DtId_0
         {
             get { return dbTable.Id_0; }
         

@@ -148,13 +148,13 @@ namespace ESCore
             cNFSFolder otemp = new cNFSFolder();
             otemp.ExistsInDB = true;
             otemp.FolderId = MainTable.GetFldValue<int>("FolderId", r, false);
-            otemp.oldFolderId = otemp.FolderId;
+            otemp.SvrFolderId = otemp.FolderId;
             otemp.IsHostDir = MainTable.GetFldValue<int>("IsHostDir", r, false) != 0;
             otemp.ServerId = MainTable.GetFldValue<int>("ServerId", r, false);
-            otemp.oldServerId = otemp.ServerId;
+            otemp.SvrServerId = otemp.ServerId;
             otemp.FolderName = MainTable.GetFldValue<string>("FolderName", r, false);
             otemp.Path = MainTable.GetFldValue<string>("Path", r, false);
-            otemp.oldPath = otemp.Path;
+            otemp.SvrPath = otemp.Path;
             otemp.AppId = MainTable.GetFldValue<int>("AppId", r, false);
             otemp.UseFor = MainTable.GetFldValue<int>("UseFor", r, false);
             otemp.DftAttSpace = MainTable.GetFldValue<int>("DftAttSpace", r, false) != 0;
@@ -172,12 +172,12 @@ namespace ESCore
         }
         private void SetValue_FldInMain(cNFSFolder otemp, int r = 0)
         {
-            MainTable.SetFldValue("FolderId", otemp.FolderId, otemp.oldFolderId, r, null, Enum_FldValueState.normal, true, false);
+            MainTable.SetFldValue("FolderId", otemp.FolderId, otemp.SvrFolderId, r, null, Enum_FldValueState.normal, true, false);
             MainTable.SetFldValue("IsHostDir", otemp.IsHostDir ? 1 : 0, r, false, null, Enum_FldValueState.normal, true, false, true);
-            MainTable.SetFldValue("ServerId", otemp.ServerId, otemp.oldServerId, r, null, Enum_FldValueState.normal, true, false);
+            MainTable.SetFldValue("ServerId", otemp.ServerId, otemp.SvrServerId, r, null, Enum_FldValueState.normal, true, false);
             MainTable.SetFldValue("FolderName", otemp.FolderName, r, false, null, Enum_FldValueState.normal, true, false, true);
             MainTable.SetFldValue("FolderDesc", otemp.Desc, r, false, null, Enum_FldValueState.normal, true, false, true);
-            MainTable.SetFldValue("Path", otemp.Path, otemp.oldPath, r, null, Enum_FldValueState.normal, true, false);
+            MainTable.SetFldValue("Path", otemp.Path, otemp.SvrPath, r, null, Enum_FldValueState.normal, true, false);
             MainTable.SetFldValue("AppId", otemp.AppId, r, false, null, Enum_FldValueState.normal, true, false, true);
             MainTable.SetFldValue("UseFor", otemp.UseFor, r, false, null, Enum_FldValueState.normal, true, false, true);
             MainTable.SetFldValue("DftAttSpace", otemp.DftAttSpace ? 1 : 0, r, false, null, Enum_FldValueState.normal, true, false, true);
@@ -319,10 +319,10 @@ namespace ESCore
                         return false;
                     }
                 }
-                if (nfsFolder.oldFolderId == 0 || !nfsFolder.ExistsInDB)
+                if (nfsFolder.SvrFolderId == 0 || !nfsFolder.ExistsInDB)
                 {
                     nfsFolder.FolderId = DBHelper.GetSysId(this.st, CESEnum_SysId.SysIdNFSFolderId, 1, "");
-                    nfsFolder.oldFolderId = nfsFolder.FolderId;
+                    nfsFolder.SvrFolderId = nfsFolder.FolderId;
                     this.SetValue_FldInMain(nfsFolder, 0);
                     bool ret = this.MainTable.Add2DB(-1, "", true, -1, false, true);
                     if (!ret)
@@ -533,7 +533,7 @@ namespace ESCore
                 this.ClearValuesAndFilter();
                 this.BeginTrans(ref blnT);
                 BOTable oTable = this.SubTable("ES_NfsAuth");
-                if (folder.oldFolderId == 0 || !folder.ExistsInDB)
+                if (folder.SvrFolderId == 0 || !folder.ExistsInDB)
                 {
                     if (!this.Save(folder))
                     {

@@ -100,8 +100,8 @@ namespace ESCore.DataSource
         }
         private void SetMainFields(cESDataSource ds, int row = 0)
         {
-            this.MainTable.SetFldValue("DsId", ds.Id, ds.OrigId, row, null, Enum_FldValueState.normal);
-            this.MainTable.SetFldValue("DsName", ds.Name, ds.OrigName, row, null, Enum_FldValueState.normal);
+            this.MainTable.SetFldValue("DsId", ds.Id, ds.DbId, row, null, Enum_FldValueState.normal);
+            this.MainTable.SetFldValue("DsName", ds.Name, ds.DbName, row, null, Enum_FldValueState.normal);
             this.MainTable.SetFldValue("DsType", ds.DsType, row, false, null, Enum_FldValueState.normal);
             this.MainTable.SetFldValue("DbmsType", ds.DbmsType, row, false, null, Enum_FldValueState.normal);
             this.MainTable.SetFldValue("DataSrc", ds.DataSrc, row, false, null, Enum_FldValueState.normal);
@@ -128,9 +128,9 @@ namespace ESCore.DataSource
             cESDataSource v = new cESDataSource();
             v.ExistsInDB = true;
             v.Id = this.MainTable.GetFldValue<int>("DsId", row, false);
-            v.OrigId = v.Id;
+            v.DbId = v.Id;
             v.Name = this.MainTable.GetFldValue<string>("DsName", row, false);
-            v.OrigName = v.Name;
+            v.DbName = v.Name;
             v.DsType = (CESEnum_DsType)this.MainTable.GetFldValue<int>("DsType", row, false);
             v.Db = this.MainTable.GetFldValue<string>("Db", row, false);
             v.DbmsType = (CLDBCommon.DBMSTypes)this.MainTable.GetFldValue<int>("DbmsType", row, false);
@@ -332,7 +332,7 @@ namespace ESCore.DataSource
         {
             try
             {
-                this.MainTable.SetFldValue("DsName", dataSource.Name, dataSource.OrigName, 0, null, Enum_FldValueState.normal);
+                this.MainTable.SetFldValue("DsName", dataSource.Name, dataSource.DbName, 0, null, Enum_FldValueState.normal);
                
                 bool v = this.MainTable.CheckUnique(0, false);
                 if (v == false)
@@ -381,7 +381,7 @@ namespace ESCore.DataSource
                     v8 = false;
                     this.ClearValuesAndFilter();
                     this.BeginTrans(ref v8);//要求外部不处于事务中
-                    this.MainTable.SetFldValue("DsId", ds.Id, ds.OrigId, 0, null, Enum_FldValueState.normal);
+                    this.MainTable.SetFldValue("DsId", ds.Id, ds.DbId, 0, null, Enum_FldValueState.normal);
                     this.MainTable.SetFldValue("State", 1, 0, false, null, Enum_FldValueState.normal);
                     bool v = this.MainTable.Update2DB(-1, "DsId", "State");
                     if (v == false)

@@ -368,7 +368,7 @@ namespace Lorsario.Zenvaro.Core
             bool bChanged = false;
             foreach (ESRtField _fld in Fields)
             {
-                if (_fld.IsPk || _fld._fld_0.IsPk_0)
+                if (_fld.IsPk || _fld._DBField.IsPk_0)
                 {
                     if (_fld.IsPk)
                     {
@@ -377,7 +377,7 @@ namespace Lorsario.Zenvaro.Core
                     // A table counts as changed when a field gains or loses its key flag, or a key
                     // field's InnerType differs from InnerType_0. A table not yet created never
                     // reports a change, and pkflds is only written when a change is found.
-                    if (!(_fld.IsPk && _fld._fld_0.IsPk_0) || _fld.InnerType != _fld._fld_0.InnerType_0)
+                    if (!(_fld.IsPk && _fld._DBField.IsPk_0) || _fld.InnerType != _fld._DBField.InnerType_0)
                     {
                         bChanged = true;
                     }
