@@ -218,7 +218,7 @@ public class ESCasePic : BOSet
     /// Writes the numbered pictures into picPath, one file each named after its number; returns
     /// number (or name unless byNo) → file path. Numbers with no picture are left out.
     /// </summary>
-    public Dictionary<string, string> GetPicsToLocal(string nos, string picPath, bool byNo)
+    public Dictionary<string, string> GetPicsToLocal(string nos, string picPath, bool byNo = true)
     {
         Dictionary<string, string> r = new Dictionary<string, string>();
         if (string.IsNullOrEmpty(nos)) return r;
@@ -242,6 +242,44 @@ public class ESCasePic : BOSet
             }
         }
         return r;
+    }
+
+    /// <summary>
+    /// Writes the files of the numbered links into path, under their file name (or the one
+    /// fileNames gives for the number); returns number → file path.
+    /// </summary>
+    public Dictionary<string, string> GetLinksToLocal(string nos, string path, Dictionary<string, string> fileNames = null)
+    {
+        Dictionary<string, string> r = new Dictionary<string, string>();
+        if (string.IsNullOrEmpty(nos)) return r;
+        Directory.CreateDirectory(path);
+        cESParams ps = new cESParams();
+        IESRecordset rs = m_oDba.ExecQuery("select No,FileName,FileData from ES_CaseLink where No in (" + inList(nos, ps) + ")", ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        using (rs)
+        {
+            while (!rs.eof)
+            {
+                string no = rs.get_fieldsText("No");
+                string name = fileNames != null && fileNames.ContainsKey(no) ? fileNames[no] : rs.get_fieldsText("FileName");
+                string file = Path.Combine(path, string.IsNullOrEmpty(name) ? no : name);
+                bool isNull = false;
+                if (rs.ReadBlobToFile("FileData", file, ref isNull) && !isNull) r[no] = file;
+                rs.MoveNext();
+            }
+        }
+        return r;
+    }
+
+    /// <summary>Replaces the file of a case's picture (pic) or link with filePath.</summary>
+    public void UpdateFile(string rcId, string no, int saveInto, bool pic, string filePath)
+    {
+        cESParams ps = new cESParams();
+        ps.SetBlob(0, pic ? "Pic" : "FileData", filePath);
+        ps.SetText(1, "RcId", rcId);
+        ps.SetText(2, "No", no);
+        string sql = pic ? "update ES_CasePic set Pic=? where RcId=? and No=?" : "update ES_CaseLink set FileData=? where RcId=? and No=?";
+        if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
     }
 
     /// <summary>

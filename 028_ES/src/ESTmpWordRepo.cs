@@ -459,18 +459,18 @@ public class ESTmpWordRepo : cBORepo
             {
                 case CESEnum_StdType.stdDropdown:
                     if (stdDropdowns.ContainsId(param.StdId))
-                        param.saveTypeInfo = stdDropdowns.ItemById(param.StdId).Copy();
+                        param.fromXml = stdDropdowns.ItemById(param.StdId).ToExportDesc();
                     break;
                 case CESEnum_StdType.stdList:
                     if (stdLists.ContainsId(param.StdId))
                     {
-                        param.saveTypeInfo = stdLists.ItemById(param.StdId).Copy(stdTrees);
+                        param.fromXml = stdLists.ItemById(param.StdId).ToExportDesc(stdTrees);
                         param.ListFillDesc = getListFillDesc(param.ListFill, stdLists.ItemById(param.StdId), x.Params);
                     }
                     break;
                 case CESEnum_StdType.stdTree:
                     if (stdTrees.ContainsId(param.StdId))
-                        param.saveTypeInfo = stdTrees.ItemById(param.StdId).Copy();
+                        param.fromXml = stdTrees.ItemById(param.StdId).ToExportDesc();
                     break;
                 default: break;
             }
@@ -824,7 +824,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdDropdownRepo repo = new ESStdDropdownRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.importFromXml((XmlElement)n, stdname);
+                        stdid = repo.ImportFromXml((XmlElement)n, stdname);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                     }
@@ -833,7 +833,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdListRepo repo = new ESStdListRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.importFromXml((XmlElement)n, stdname, ref stdl);
+                        stdid = repo.f_impStdListFromXml((XmlElement)n, stdname, ref stdl);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                         string listFillDesc = param.ListFillDesc;
@@ -872,7 +872,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdTreeRepo repo = new ESStdTreeRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.importFromXml((XmlElement)n, stdname);
+                        stdid = repo.doz((XmlElement)n, stdname);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                     }

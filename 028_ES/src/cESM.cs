@@ -41,8 +41,8 @@ public partial class cESM : BaseDBOperator
 
     private IDBAccessor localDba = null;
 
-    private cTmp curTmp = null;
-    private cTmpRepo curTmpRepo = null;
+    private cTmp zm = null;
+    private cTmpRepo zn = null;
     private cRepCaseRepo zo = null;
 
     private CESEnum_fileFormat fileFormat = new CESEnum_fileFormat();

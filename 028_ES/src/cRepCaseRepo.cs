@@ -143,17 +143,20 @@ public class cRepCaseRepo : BOSet
         CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref lockedDelete, ref state);
     }
 
-    /// <summary>Adds a new case, filled now by the given user.</summary>
-    public bool rz(ref cRepCase rc, bool immediate, int userId, string userName)
+    /// <summary>Adds a new case, filled now by the given user (by its Filler when none is given).</summary>
+    public bool AddCase(ref cRepCase rc, bool immediate = false, int userId = 0, string userName = "")
     {
-        rc.Filler.UserId = userId;
-        rc.Filler.UserName = userName;
-        rc.LstFiller.UserId = userId;
-        rc.LstFiller.UserName = userName;
+        if (userId != 0)
+        {
+            rc.Filler.UserId = userId;
+            rc.Filler.UserName = userName;
+        }
+        rc.LstFiller.UserId = rc.Filler.UserId;
+        rc.LstFiller.UserName = rc.Filler.UserName;
         rc.FillDate = DateTime.Now;
         List<cRepCase> rcs = new List<cRepCase>();
         rcs.Add(rc);
-        return sa(rcs, immediate, userId, userName);
+        return sa(rcs, immediate, rc.Filler.UserId, rc.Filler.UserName);
     }
 
     /// <summary>Adds the cases in one transaction.</summary>

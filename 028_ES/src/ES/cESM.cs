@@ -263,7 +263,7 @@ using System.Collections.Generic;
                     hasLock = idValue != "";
                     if (hasLock)
                     {
-                        hasLock = autoIdRepo.dlf(idScope, field.StdId, idValue);
+                        hasLock = autoIdRepo.checkUsedIn(idScope, field.StdId, idValue);
                     }
                     // A row whose current id passed the dlf check keeps it only when NewIdBindChg
                     // is set. Empty ids and rows that fail the check are always renumbered.
@@ -307,7 +307,7 @@ using System.Collections.Generic;
                                     }
                                 }
                                 // 添加用于匹配的关联数据
-                                autoIdRepo.dlg(field.StdId, bindValue, bindTo.PartId);
+                                autoIdRepo.setAutoIdStyle(field.StdId, bindValue.ToString(), bindTo.PartId);
                             }
                         }
                         // skip can only become true under NoBindNoId, so a row is numbered unless
@@ -349,7 +349,7 @@ using System.Collections.Generic;
                     boTable.Update2DB(-1, "rowId", "mark," + idFieldName);
                 }
                 // 更新内部缓存区
-                if (!string.IsNullOrEmpty(changedIds) && !autoIdRepo.dlh(field.StdId, changedIds))
+                if (!string.IsNullOrEmpty(changedIds) && !autoIdRepo.ReSetIdState(field.StdId, changedIds))
                 {
                     ThrowError(autoIdRepo.ErrInfo);
                 }

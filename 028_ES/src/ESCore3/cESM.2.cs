@@ -183,7 +183,7 @@ using System.Security.Cryptography;
                     rc.Filler = operId;
                     rc.State = 1;
 
-                    if (!rcR.rz(ref rc))
+                    if (!rcR.AddCase(ref rc))
                     {
                         ThrowError(rcR.ErrInfo);
                     }

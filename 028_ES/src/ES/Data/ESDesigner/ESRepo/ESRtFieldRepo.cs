@@ -904,7 +904,7 @@ namespace ES.Data.ESDesigner.ESRepo
                         this.ThrowError(string.Format("List {0} is not bind on field {1}", lst.Name, cfg.Name));                      
                     }
 
-                    lst.dne(this.m_oConnState, rtId, foundStd.StdFilter);
+                    lst.ValidateAllDesigners_(this.m_oConnState, rtId, foundStd.StdFilter);
                     foundStd.StdFilterSpec = lst.ExpSpec;
                     foundStd.ListGrpSpec = lst.GrpSpec;
                     if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, lst.Id.ToString(), lst.hmf.RelaRtts, lst.hmf.RelaRtfs,
@@ -2328,12 +2328,12 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.stdAutoId:
                         ESStdAutoIdRepo oIdRepo = new ESStdAutoIdRepo();
                         oIdRepo.Connect(this.m_oConnState);
-                        stdId = oIdRepo.dli(stdE, stdName, ref idGen);
+                        stdId = oIdRepo.ImportOneIdNode(stdE, stdName, ref idGen);
                         break;
                     case CESEnum_StdType.stdDropdown:
                         ESStdDropdownRepo oDropdownRepo = new ESStdDropdownRepo();
                         oDropdownRepo.Connect(this.m_oConnState);
-                        stdId = oDropdownRepo.dmk(stdE, stdName);
+                        stdId = oDropdownRepo.ImportFromXml(stdE, stdName);
                         if (stdId == 0)
                         {
                             SetErr(oDropdownRepo.ErrInfo);
@@ -2343,7 +2343,7 @@ namespace ES.Data.ESDesigner.ESRepo
 
                         ESStdListRepo oListRepo = new ESStdListRepo();
                         oListRepo.Connect(this.m_oConnState);
-                        stdId = oListRepo.dnt(stdE, stdName, ref oCwList);
+                        stdId = oListRepo.f_impStdListFromXml(stdE, stdName, ref oCwList);
                         if (stdId == 0)
                         {
                             SetErr(oListRepo.ErrInfo);
@@ -2361,7 +2361,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.std2dBarcode:
                         ESStd2dBarCodeRepo barcodeRepo = new ESStd2dBarCodeRepo();
                         barcodeRepo.Connect(this.m_oConnState);
-                        stdId = barcodeRepo.djh(stdE, stdCfg, stdName);
+                        stdId = barcodeRepo.GetIdForImport(stdE, stdCfg, stdName);
                         if (stdId == 0)
                         {
                             SetErr(barcodeRepo.ErrInfo);
@@ -2386,7 +2386,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.stdFormControl://通用窗体										
                         ESStdFormControlRepo oFCRepo = new ESStdFormControlRepo();
                         oFCRepo.Connect(this.m_oConnState);
-                        stdId = oFCRepo.dmy(stdE, stdName);
+                        stdId = oFCRepo.DesignStdFormControl_FromXmlNode(stdE, stdName);
                         if (stdId == 0)
                         {
                             SetErr(oFCRepo.ErrInfo);

@@ -720,7 +720,7 @@ using ESBasic;
 
             if (isHypo)
             {
-                b = oRepo.rz(ref oRc, immediate, oUser.UserId, oUser.UserName);
+                b = oRepo.AddCase(ref oRc, immediate, oUser.UserId, oUser.UserName);
             }
             else
             {
