@@ -397,7 +397,7 @@ public class ESRtTableRepo : BOSet
 			y = GetBO_(i);
 			x.Add(y.Name,y, y.Id);
 		}
-		rtFieldRepo.GetAll(ref x, true, withVirtual);
+		rtFieldRepo.LoadFields(ref x, true, withVirtual);
 		return x;
 	}
 	public bool Add(ref ESRtTable x, bool createIt = false)
@@ -693,7 +693,7 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		ESRtTable x = GetBO_();
-		rtFieldRepo.GetAll(ref x);
+		rtFieldRepo.LoadFields(ref x);
 		return x;
 	}
 	internal ESRtTable GetBO_onRtIdRttName(string rtId, string rttName)
@@ -711,7 +711,7 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		ESRtTable tb = GetBO_();
-		rtFieldRepo.GetAll(ref tb);
+		rtFieldRepo.LoadFields(ref tb);
 		return tb;
 	}
 	internal ESRtTable GetRttOnName(string rttName, string unequalToRtId = "")
@@ -731,7 +731,7 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		ESRtTable tb = GetBO_();
-		rtFieldRepo.GetAll(ref tb);
+		rtFieldRepo.LoadFields(ref tb);
 		return tb;
 	}
 	internal string MapNames(int dtId)
@@ -2231,7 +2231,7 @@ public class ESRtTableRepo : BOSet
 			}
             if (withFlds)
             {
-                rtFieldRepo.GetAll(ref x, false, !filter.CreatedOnly);
+                rtFieldRepo.LoadFields(ref x, false, !filter.CreatedOnly);
             }
             if (getMoreInfo2Export || getAttchFlds)
             {

@@ -62,14 +62,14 @@ public partial class cTmpRepo : cBORepo
                 bo.QryOnly = tbl1.GetFldValue<int>("QryOnly", i) != 0;
                 bo.CheckOutBy = tbl1.GetFldValue<string>("CheckoutByName", i);
                 bo.PrtType = (CESEnum_ProtectType)tbl1.GetFldValue<int>("ProtectType", i);
-                bo.Prop.RtPwd = tbl1.GetFldValue<string>("RtPwd", i);
+                bo.Prop.ProtectPwdEncrypted = tbl1.GetFldValue<string>("RtPwd", i);
                 bo.IfLockByExp = tbl1.GetFldValue<int>("IfLockByExp", i) != 0;
                 bo.LockExpText = tbl1.GetFldValue<string>("LockExpText", i);
-                // LockExp, LockExpSpec1 and the matching delete and hide fields start as copies of
+                // lockExpText, lockExpSpec and the matching delete and hide fields start as copies of
                 // the stored text and spec, so later edits can be compared with what was read.
-                bo.LockExp = bo.LockExpText;
+                bo.lockExpText = bo.LockExpText;
                 bo.LockExpSpec = tbl1.GetFldValue<string>("LockExpSpec", i);
-                bo.LockExpSpec1 = bo.LockExpSpec;
+                bo.lockExpSpec = bo.LockExpSpec;
                 bo.LockExpDependDate = tbl1.GetFldValue<int>("LockDependDate", i) != 0;
                 bo.Prop.MakeWeb = tbl1.GetFldValue<int>("IfMakeWeb", i) != 0;
                 bo.Version = tbl1.GetFldValue<int>("Ver", i);
@@ -81,9 +81,9 @@ public partial class cTmpRepo : cBORepo
                 bo.IsCaxForm = tbl1.GetFldValue<int>("IsCaxForm", i) != 0;
                 bo.IfLockDeleteByExp = tbl1.GetFldValue<int>("IfLockDeleteByExp", i) != 0;
                 bo.LockDeleteExpText = tbl1.GetFldValue<string>("LockDeleteExpText", i);
-                bo.LockDeleteExp = bo.LockDeleteExpText;
+                bo.lockDeleteExpText = bo.LockDeleteExpText;
                 bo.LockDeleteExpSpec = tbl1.GetFldValue<string>("LockDeleteExpSpec", i);
-                bo.LockDeleteExpSpec1 = bo.LockDeleteExpSpec;
+                bo.lockDeleteExpSpec = bo.LockDeleteExpSpec;
                 bo.LockDeleteExpDependDate = tbl1.GetFldValue<int>("LockDeleteDependDate", i) != 0;
                 bo.OrdNum = tbl1.GetFldValue<int>("OrdNum", i);
 
@@ -94,9 +94,9 @@ public partial class cTmpRepo : cBORepo
                 
                 bo.IfHidByExp = tbl1.GetFldValue<int>("IfHidByExp", i) != 0;
                 bo.HidExpText = tbl1.GetFldValue<string>("HidExpText", i);
-                bo.HidExp = bo.HidExpText;
+                bo.hidExpText = bo.HidExpText;
                 bo.HidExpSpec = tbl1.GetFldValue<string>("HidExpSpec", i);
-                bo.HidExpSpec1 = bo.HidExpSpec;
+                bo.hidExpSpec = bo.HidExpSpec;
                 bo.HidExpDependDate = tbl1.GetFldValue<int>("HidDependDate", i) != 0;
                 bo.HidDts = tbl1.GetFldValue<string>("HidDts", i);
                 bo.HidJoinCond = tbl1.GetFldValue<string>("HidJoinCond", i);                
@@ -317,7 +317,7 @@ public partial class cTmpRepo : cBORepo
         // ProtectType is written from Prop.ProtectType, while loading sets bo.PrtType, so the two
         // must agree for a loaded value to be saved back.
         tbl1.SetFldValue("ProtectType", bo.Prop.ProtectType, idx);
-        tbl1.SetFldValue("RtPwd", bo.Prop.RtPwd, idx);
+        tbl1.SetFldValue("RtPwd", bo.Prop.ProtectPwdEncrypted, idx);
 
         tbl1.SetFldValue("IfLockByExp", bo.IfLockByExp ? 1 : 0, idx);
         tbl1.SetFldValue("LockExpText", bo.LockExpText, idx);

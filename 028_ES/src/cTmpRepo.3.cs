@@ -165,9 +165,9 @@ public partial class cTmpRepo:cBORepo
                 x.Prop.WorkSectionPromptUseType = CESEnum_WorkSectionPromptUseType.system;
             }
 
-            // bcz runs before the transaction opens, so anything it prepares is in place before
+            // SaveTmp runs before the transaction opens, so anything it prepares is in place before
             // the insert.
-            bcz(ref x, fileName,false);
+            SaveTmp(ref x, fileName,false);
 
             BeginTrans(ref trans);
 
@@ -468,7 +468,7 @@ public partial class cTmpRepo:cBORepo
                 tbNames += ",ES_Acl,ES_AclDept";
             }
 
-            bcz(ref x, "", true);
+            SaveTmp(ref x, "", true);
 
             this.BeginTrans(ref trans);
 

@@ -333,12 +333,12 @@ public partial class cTmpRepo : cBORepo
         {
             return null;
         }
-        cTmp cTmp = bct(0,true,withSheetInfo);
+        cTmp cTmp = LoadTmp(0,true,withSheetInfo);
         //水印
         if (withWaterMark)
         {
             // WaterMarkingUseType 0 means no watermark, so ESWaterMarking is cleared to null
-            // rather than left at whatever bct filled in.
+            // rather than left at whatever LoadTmp filled in.
             if ((int)cTmp.Prop.WaterMarkingUseType != 0)
             {
                 BOTable boTmpWaterMarking = SubTable("ES_TmpWaterMarking");

@@ -345,7 +345,7 @@ public partial class cTmpRepo : cBORepo
     {
         // When neither value changed from what was loaded, no query is made. msg is only written
         // when the check fails.
-        if (newName == x.OldName && newNo == x.OldNo) return true;
+        if (newName == x.Name_0 && newNo == x.RtNo_0) return true;
  
         BOTable table = this.SubTable("ES_Tmp");
         table.ClearValues();

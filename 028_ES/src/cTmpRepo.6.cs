@@ -591,7 +591,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             // Keyed by RtId. A duplicate RtId in the result throws.
             tmps.Add(tmp.RtId, tmp);
         }
@@ -672,7 +672,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp.RtId, tmp);
         }
         return tmps;
@@ -706,7 +706,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -759,7 +759,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -782,7 +782,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -826,7 +826,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -873,7 +873,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -896,7 +896,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -932,7 +932,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
