@@ -319,7 +319,7 @@ public partial class cESM : BaseDBOperator
             if (!field.IsVirtual && (pTab.Style != CESEnum_TabStyle.cross || xTabHeadMark < 0 || field.HeadMark == xTabHeadMark))
             {
                 text3 = SqlHelper.AddSquareBrackets(field.RealName, m_oDba.DBMSType);
-                text2 = text2.f_appItemToList($"dt.{text3} as F{field.Id}");
+                Pubfunc.f_appItemToList($"dt.{text3} as F{field.Id}", ref text2);
             }
         }
         if (text2 == "")
@@ -337,15 +337,15 @@ public partial class cESM : BaseDBOperator
         // ExcelServerRN, and the cross body also selects ExcelServerCN as cn.
         if (pTab.Style != CESEnum_TabStyle.cross || xTabHeadMark != 2)
         {
-            text2 = text2.f_appItemToList("dt.ExcelServerRN as rn");
+            Pubfunc.f_appItemToList("dt.ExcelServerRN as rn", ref text2);
         }
         if (pTab.Style == CESEnum_TabStyle.cross && xTabHeadMark == 2)
         {
-            text2 = text2.f_appItemToList("dt.ExcelServerCN as rn");
+            Pubfunc.f_appItemToList("dt.ExcelServerCN as rn", ref text2);
         }
         if (pTab.Style == CESEnum_TabStyle.cross && xTabHeadMark == 0)
         {
-            text2 = text2.f_appItemToList("dt.ExcelServerCN as cn");
+            Pubfunc.f_appItemToList("dt.ExcelServerCN as cn", ref text2);
             text4 = text4 + ",cn";
         }
         cESParams paramsObj = new cESParams();
@@ -397,10 +397,10 @@ public partial class cESM : BaseDBOperator
                 // exception is caught below and returns false.
                 if (adp(ref openTime, array[i], enableShareDoc, flag ? array2[i] : "", "", ignoreOpenState))
                 {
-                    text = text.f_appItemToList(array[i], ",");
+                    Pubfunc.f_appItemToList(array[i], ref text, ",");
                     if (flag)
                     {
-                        text2 = text2.f_appItemToList(array2[i], ",");
+                        Pubfunc.f_appItemToList(array2[i], ref text2, ",");
                     }
                 }
                 else
@@ -659,7 +659,7 @@ public partial class cESM : BaseDBOperator
             prompt = cSaveResult.sPrompt;
             fldsHasAutoId = cSaveResult.fldsHasAutoId;
             reSaveRcIds = cSaveResult.ReSaveRcIds;
-            wiIds = wiIds.f_appItemToList(cSaveResult.newNormalWiIds);
+            Pubfunc.f_appItemToList(cSaveResult.newNormalWiIds, ref wiIds);
             ESStdAutoIdRepo eSStdAutoIdRepo = new ESStdAutoIdRepo();
             eSStdAutoIdRepo.JoinTrans(this);
             if (!eSStdAutoIdRepo.MarkUsed(rcId, wiId))
@@ -735,7 +735,7 @@ public partial class cESM : BaseDBOperator
                 if (flag3 && adt())
                 {
                     string text2 = wiIds;
-                    text2 = text2.f_appItemToList(wiId);
+                    Pubfunc.f_appItemToList(wiId, ref text2);
                     aex(text2, wiId);
                 }
                 // Tables listed in BigTableHasAutoId are reloaded from the database after the

@@ -302,13 +302,13 @@ using Newtonsoft.Json;
                     if (fd.BindRtfId != 0)
                     {
                         Pubfunc.f_appItemToList(string.Format("T{0}.F{1} as F{1}", 
-                            fd.BindRttId, fd.BindRtfId), ref flds, ",", alreadyCommaSplited: false);
+                            fd.BindRttId, fd.BindRtfId), ref flds, ",", false);
                         if (fd.BindRttId != rt.Id)
                         {
 
-                            Pubfunc.f_appItemToList(string.Format(@"T{0}", fd.BindRttId), ref tbls, ",", alreadyCommaSplited: false);
+                            Pubfunc.f_appItemToList(string.Format(@"T{0}", fd.BindRttId), ref tbls, ",", false);
                             string oldCriteria = criteria;
-                            Pubfunc.f_appItemToList(string.Format(@"T{0}.kk=?", fd.BindRttId), ref criteria, " and ", alreadyCommaSplited: false);
+                            Pubfunc.f_appItemToList(string.Format(@"T{0}.kk=?", fd.BindRttId), ref criteria, " and ", false);
                             // The ? marks are positional, so the parameter count must match the
                             // number of kk conditions. A parameter is added only when the
                             // condition was actually appended, so a table bound twice adds
