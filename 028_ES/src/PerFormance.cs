@@ -8,24 +8,25 @@ using System.Diagnostics;
 /// </summary>
 public static class PerFormance
 {
-    private static readonly Dictionary<string, KeyValuePair<Stopwatch, int>> counters = new Dictionary<string, KeyValuePair<Stopwatch, int>>();
+    private static readonly Dictionary<int, KeyValuePair<Stopwatch, int>> counters = new Dictionary<int, KeyValuePair<Stopwatch, int>>();
+    private static int lastId;
 
-    public static string Count(ref CESTypeConnState st, string db, string id, int userId)
+    public static int Count(ref CESTypeConnState st, string db, string rtId, int userId)
     {
-        string newId = Guid.NewGuid().ToString("N");
         lock (counters)
         {
+            int newId = ++lastId;
             counters[newId] = new KeyValuePair<Stopwatch, int>(Stopwatch.StartNew(), userId);
+            return newId;
         }
-        return newId;
     }
 
-    public static void Count(ref CESTypeConnState st, string db, string id, string note, string rtId)
+    public static void Count(ref CESTypeConnState st, string db, int id, string note, string rtId)
     {
         KeyValuePair<Stopwatch, int> c;
         lock (counters)
         {
-            if (string.IsNullOrEmpty(id) || !counters.TryGetValue(id, out c)) return;
+            if (!counters.TryGetValue(id, out c)) return;
             counters.Remove(id);
         }
         Trace.WriteLine(string.Format("{0} user {1} template {2} {3}: {4} ms", db, c.Value, rtId, note, c.Key.ElapsedMilliseconds));

@@ -18,7 +18,7 @@ public partial class cESM : BaseDBOperator {
 		dbTmp1.Connect(m_oConnState, "", "");
 		dbTmp1.PrepareLocalTemplate(yn, sUnionId_);
 		ada();
-		abt();
+		EnsureRuleAgent();
 		yn.dgs();
 		ym.afi = sUnionId_;
 		abf();

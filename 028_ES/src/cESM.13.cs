@@ -836,6 +836,11 @@ public partial class cESM: BaseDBOperator
     }
     private LockAndHiddenInf ym = new LockAndHiddenInf();
 
+    private void ClearLockAndHiddenInf()
+    {
+        ym = new LockAndHiddenInf();
+    }
+
     /// <summary>Cases deleted in this object's work, as a comma list; afs clears it.</summary>
     private class DelState
     {
@@ -848,7 +853,7 @@ public partial class cESM: BaseDBOperator
     private DelState zi = new DelState();
 
     /// <summary>Id of the PerFormance counter of the running case operation.</summary>
-    private string zk = "";
+    private int zk;
 
     private class TabInfo
     {

@@ -797,7 +797,7 @@ using CLDBCommon;
                 }
                 else
                 {
-                    wi = wiRep.getOne(wiId);
+                    wi = wiRep.getWorkItem(wiId);
                 }
                 result.piId = wi.PiId;
                 result.wftId = wi.TId;

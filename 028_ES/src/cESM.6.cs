@@ -621,7 +621,7 @@ public partial class cESM : BaseDBOperator
         {
             acn();
             ClearErr();
-            int num2 = fh.gpx(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? yj.UserId : userId);
+            int num2 = PerFormance.Count(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? yj.UserId : userId);
             bool flag3 = !string.IsNullOrEmpty(wiId);
             ada();
             adb();
@@ -780,7 +780,7 @@ public partial class cESM : BaseDBOperator
                 cIMA.SendMsgNotify(m_oConnState, CESEnum_IMesop.esopRuleMessageApply);
             }
 
-            fh.gpy(ref m_oConnState, m_oConnState.db, num2, "", rtId);
+            PerFormance.Count(ref m_oConnState, m_oConnState.db, num2, "", rtId);
 
             return true;
         }

@@ -99,8 +99,8 @@ public partial class cESM : BaseDBOperator
             userId = yj.UserId;
         }
 
-        CESType_Operator oper = aav(userId);
-        abt();
+        CESType_Operator oper = GetOperator(userId);
+        EnsureRuleAgent();
         yo.InitForApp(rtId, userId, rcId, dataKey, routeId, yq, null, false);
 
         if (step != 0 && !string.IsNullOrEmpty(wiId))

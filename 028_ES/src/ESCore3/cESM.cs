@@ -639,7 +639,7 @@ using CLDBCommon;
         {
             ada();
             adb();
-            abt();
+            EnsureRuleAgent();
             ClearErr();
             // 0 means the current user.
             int uId = userId;

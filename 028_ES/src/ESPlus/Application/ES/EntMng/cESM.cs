@@ -474,7 +474,7 @@ using ESBasic;
             ref bool logoutAfterCommit, int userId = 0, string fromRcId = "", bool onlyShowCompletedFlds = false)
         {
             ClearErr();
-            BuildWfRef();
+            adb();
             ClearLockAndHiddenInf();
 
             bool bTrans = false;
@@ -575,10 +575,10 @@ using ESBasic;
                 if (!string.IsNullOrEmpty(ym.afj))
                 {
                     //一定要在完成所有的数据拷贝后再执行计算器否则公式中对相关字段引用的值不对.
-                    CopyByMarking(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
+                    abk(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
-                SetBarcodeParams(rtId, kk);
+                abp(rtId, kk);
 
 
                 lockFlds = this.GetLockedFlds(rtId, ym.afj);
