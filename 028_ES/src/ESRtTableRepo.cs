@@ -627,9 +627,9 @@ public class ESRtTableRepo : BOSet
 		try
 		{
 			// if used in LinkTable, deny
-			cESDataRef cdr = new cESDataRef();
+			ESDataRef cdr = new ESDataRef();
 			cdr.JoinTrans(m_oDba);
-			if (!cdr.CheckSingleIdRefed(Enum_DataRef_ObjType.eObjIsDT, x.DtId.ToString(), true, true))
+			if (!cdr.CanDelete_(ESCore3.Enum_DataRef_ObjType.eObjIsDT, x.DtId.ToString(), true, true))
 			{
 				SetErr(24134, new string[]{x.Name});
 				return false;
@@ -769,7 +769,7 @@ public class ESRtTableRepo : BOSet
 		if (joinRepCaseTb)
 		{
 			fromClause += " inner {0} join ES_RepCase rep on {1}.ExcelServerRcId=rep.RcId";
-			fromClause = string.Format(fromClause, rttCur.JoinHint, rttCur.RefName);
+			fromClause = string.Format(fromClause, rttCur.JoinTypeStr, rttCur.RefName);
 			whereClause += " and rep.State=1";
 		}
 		if (!string.IsNullOrEmpty(orderFldName))
@@ -780,7 +780,7 @@ public class ESRtTableRepo : BOSet
 		}
 		if (!string.IsNullOrEmpty(conditionStr))
 		{
-			CESType_DataFilterCond cond = rttCur.GetDataFilterCond(conditionStr);
+			CESType_DataFilterCond cond = rttCur.GetConfigFilter(conditionStr);
 			string filterClause = RulePubFunc.Filter2WhereClause(m_oDba, cond);
 			if(!string.IsNullOrEmpty(filterClause))
 			{
@@ -1179,9 +1179,9 @@ public class ESRtTableRepo : BOSet
 	}
 	private void SetupTrackTable(string dtId)
 	{
-		cESDataRef cercdr = new cESDataRef();
+		ESDataRef cercdr = new ESDataRef();
 		cercdr.Connect(m_oConnState);
-		cRuleDataRefs actTables = cercdr.GetRefs(Enum_DataRef_RefType.eRefInRuleExp, dtId, "", "", "");
+		ESDataRefList actTables = cercdr._GetRefList(Enum_DataRef_RefType.eRefInRuleExp, dtId, "", "", "");
 		if (actTables == null)
 		{
 			ThrowError(cercdr.ErrInfo);
@@ -1191,9 +1191,9 @@ public class ESRtTableRepo : BOSet
 			return;
 		}
 		string actIds = "";
-		foreach (cRuleDataRef actData in actTables)
+		foreach (ESDataRefItem actData in actTables)
 		{
-			Pubfunc.f_appItemToList(actData.RefObjId, ref actIds, ",");
+			Pubfunc.f_appItemToList(actData.RefId, ref actIds, ",");
 		}
 		cRuleDelCaseRepo actRepo = new cRuleDelCaseRepo();
 		actRepo.Connect(m_oConnState);
@@ -1210,9 +1210,9 @@ public class ESRtTableRepo : BOSet
 	}
 	public bool Delete(ESRtTable x)
 	{
-		cESDataRef cercdr = new cESDataRef();
+		ESDataRef cercdr = new ESDataRef();
 		cercdr.JoinTrans(m_oDba);
-		if (!cercdr.CheckSingleIdRefed(Enum_DataRef_ObjType.eObjIsRT, x.Id.ToString(), true, false))
+		if (!cercdr.CanDelete_(ESCore3.Enum_DataRef_ObjType.eObjIsRT, x.Id.ToString(), true, false))
 		{
 			SetErr(24103, new string[]{ x.Name });
 			return false;
@@ -2006,10 +2006,10 @@ public class ESRtTableRepo : BOSet
         x.StatisticType = (CESEnum_StatisticType)Pubfunc.getNodeAttr(tabNode, "StatisticType", 0);
         x.LabelColor = Pubfunc.getNodeAttr(tabNode, "LabelColor",-1);
         x.NotSaveEmptyVal = Pubfunc.getNodeAttr(tabNode, "NotSaveEmptyVal", 0) == 1;
-        x.DtProps.IsView = Pubfunc.getNodeAttr(tabNode, "IsView", 0) == 1;
-        x.DtProps.BuiltIn = Pubfunc.getNodeAttr(tabNode, "BuiltIn", 0) == 1;
-        x.DtProps.CanMap = Pubfunc.getNodeAttr(tabNode, "IfCanMap", 0) == 1;
-        x.DtProps.ReadOnly = Pubfunc.getNodeAttr(tabNode, "IfReadOnly", 0) == 1;
+        x.DT.IsView = Pubfunc.getNodeAttr(tabNode, "IsView", 0) == 1;
+        x.DT.BuiltIn = Pubfunc.getNodeAttr(tabNode, "BuiltIn", 0) == 1;
+        x.DT.CanMap = Pubfunc.getNodeAttr(tabNode, "IfCanMap", 0) == 1;
+        x.DT.ReadOnly = Pubfunc.getNodeAttr(tabNode, "IfReadOnly", 0) == 1;
         bool creTable = false;
         if (dtRenamed)
         {

@@ -103,6 +103,10 @@ namespace Lorsario.Zenvaro.Core
         {
             get { return DT.RefName(true); }
         }
+        /// <summary>The RefName column of the table's view row, as read.</summary>
+        internal string DbRefName = "";
+        /// <summary>SupportTrans of the table's view row: the useTrans its BOTable writes pass on.</summary>
+        internal int SupportTrans;
         public bool Created
         {
             get { return DT.Created; }
