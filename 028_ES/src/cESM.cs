@@ -212,7 +212,7 @@ public partial class cESM : BaseDBOperator
         tabRepo.JoinTrans(this);
         ESRtTable oRtTab = tabRepo.GetOne(rtTabId);
         // Group fields are read below, so this call must come before the GrpFields check.
-        oRtTab.cqz();
+        oRtTab.SetGrpFields();
         if (oRtTab.GrpFields.Count > 0)
         {
             string sortFlds = "";

@@ -97,8 +97,8 @@ namespace CLDBESCore_X64
         public bool HasGrp{
             get {
                 bool value=false;
-                foreach(ESRtFieldWord field in Fields){
-                    if(field.GrpNo>0){
+                foreach(ESRtFieldWord fld in Fields){
+                    if(fld.GrpNo>0){
                         value=true;
                         break;
                     }

@@ -110,7 +110,7 @@ namespace www.talterel.cn
             XmlElement flds = xmlDoc.CreateElement("Fields");
             foreach (ESRtField f in this)
             {
-                flds.AppendChild(f.GetXml(xmlDoc));
+                flds.AppendChild(f.m_Info(xmlDoc));
             }
 
             return flds;

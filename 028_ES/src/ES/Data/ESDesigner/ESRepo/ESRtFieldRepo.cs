@@ -1006,7 +1006,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 rtTable.Fields.Add(findFld.Name, findFld, findFld.Id);
             }
 
-            rtTable.cqz();
+            rtTable.SetGrpFields();
         }
         /// <summary>
         /// 获取指定nTables的所有字段
@@ -1095,7 +1095,7 @@ namespace ES.Data.ESDesigner.ESRepo
             for (int i = 0; i < nTables.Count; i++)
             {
                 findTable = nTables.Item(i);
-                findTable.cqz();
+                findTable.SetGrpFields();
             }
         }
         /// <summary>
