@@ -456,7 +456,7 @@ public class cESDbQueryRepo : BaseDBOperator
             }
             rs.MoveFirst();
             //解密数据集中的密文数据
-            rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hlp);
+            rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hasDataEncryptFld);
 
             //存储在数组中，表名为键值
             rss.Add(mainDt.Name, rs);
@@ -490,7 +490,7 @@ public class cESDbQueryRepo : BaseDBOperator
                 Pubfunc.f_appItemToList(string.Format("{0},{1}", fldSysRn, fldSysCn), ref orderby, ",");
                 strSql = SqlHelper.MakeSql(fields, from, where, orderby, false, false, 0, 0, DBMSTypes.DBMSVoid);
                 rs = SqlHelper.getPageData (dba, strSql, 0, 0, ref dtTotal, st.dbMajorVersion);
-                rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hlp);
+                rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hasDataEncryptFld);
                 rss.Add(mainDt.Name, rs);
                 
             }
@@ -732,7 +732,7 @@ public class cESDbQueryRepo : BaseDBOperator
             }
             rs.MoveFirst();
             //解密数据集中的密文数据
-            rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hlp);
+            rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hasDataEncryptFld);
             //存储在键值为表名的数组中
             rss.Add(mainDt.Name, rs);
 
@@ -770,7 +770,7 @@ public class cESDbQueryRepo : BaseDBOperator
 
                 rs = SqlHelper.getPageData (dba, strSql, 0, 0, ref dtTotal, st.dbMajorVersion);
                 //解密数据集中的密文数据
-                rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hlp);
+                rs = DBHelper.DataDecryptSM4_rs(rs, mainDt.hasDataEncryptFld);
 
                 //存储在数组中，表名为键值
                 rss.Add(mainDt.Name, rs);

@@ -224,7 +224,7 @@ public partial class cESM : BaseDBOperator {
 		try {
 			this.ClearErr();
 			ESDataRef oCz = new ESDataRef();
-			return oCz.cfa(m_oDba, objIds, bTab);
+			return oCz.getRefInfo_(m_oDba, objIds, bTab);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.getRefInfo: " + e.Message, CESEnum_ErrType.Customed, "");
 			return null;
@@ -520,7 +520,7 @@ public partial class cESM : BaseDBOperator {
 			Dictionary<string, BOTable> bo = new Dictionary<string, BOTable>();
 			foreach (ESRtTable rt in rtts) {
 				if (rt.Created) {
-					t = rt.crj(m_oDba.DBMSType, "", false);
+					t = rt.GetExcuBOTable(m_oDba.DBMSType, "", false);
 					t.JoinTrans(this);
 					bo.Add(rt.Name, t);
 				}

@@ -132,7 +132,7 @@ using CLDBCommon;
                     {
                         if (rt.Created)
                         {
-                            esrep.DeleteCaseRows(rt, m_oDba, gj, false);
+                            esrep.CleanCaseData(rt, m_oDba, gj, false);
                         }
                     }
 
@@ -240,7 +240,7 @@ using CLDBCommon;
                     {
                         if (rt.Created)
                         {
-                            esrep.DeleteCaseRows(rt, m_oDba, gj, false);
+                            esrep.CleanCaseData(rt, m_oDba, gj, false);
                         }
                     }
                     DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + ga, rtId, gj, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）

@@ -316,11 +316,11 @@ public partial class cESM : BaseDBOperator
 
         bool hasWi = !string.IsNullOrEmpty(wiId);
         string rtId = tab.RtId;
-        BOTable mainTab = tab.crj(m_oDba.DBMSType, "", false); mainTab.JoinTrans(this);
+        BOTable mainTab = tab.GetExcuBOTable(m_oDba.DBMSType, "", false); mainTab.JoinTrans(this);
         BOTable wiTab = null;
         if (hasWi)
         {
-            wiTab = tab.crj(m_oDba.DBMSType, "_wi"); wiTab.JoinTrans(this);
+            wiTab = tab.GetExcuBOTable(m_oDba.DBMSType, "_wi"); wiTab.JoinTrans(this);
         }
 
         bool ifUpdate = tab.Style == CESEnum_TabStyle.simple && !ifAdd;
@@ -348,7 +348,7 @@ public partial class cESM : BaseDBOperator
             if (tab.Style != CESEnum_TabStyle.simple)
             {
                 mainTab.SetFilter("ExcelServerRcId", rcId);
-                if (!mainTab.Delete(true, 0, tab.cqa))
+                if (!mainTab.Delete(true, 0, tab.SupportTrans))
                 {
                     ThrowError(mainTab.ErrInfo);
                 }
@@ -558,7 +558,7 @@ public partial class cESM : BaseDBOperator
             if (tab.Style == CESEnum_TabStyle.simple && ifUpdate)
             {
                 mainTab.SetFilter("ExcelServerRcId", rcId);
-                if (!mainTab.UpdateByFilter(updFlds, tab.cqa))
+                if (!mainTab.UpdateByFilter(updFlds, tab.SupportTrans))
                 {
                     ThrowError(mainTab.ErrInfo);
                 }
@@ -567,7 +567,7 @@ public partial class cESM : BaseDBOperator
             else
             {
                 mainTab.SetFilter("ExcelServerRcId", rcId);
-                if (!mainTab.Delete(true, 0, tab.cqa))
+                if (!mainTab.Delete(true, 0, tab.SupportTrans))
                 {
                     ThrowError(mainTab.ErrInfo);
                 }
@@ -577,7 +577,7 @@ public partial class cESM : BaseDBOperator
                 }
                 else
                 {
-                    if (!mainTab.Add2DB(-1, addFlds, false, tab.cqa, false, true))
+                    if (!mainTab.Add2DB(-1, addFlds, false, tab.SupportTrans, false, true))
                     {
                         ThrowError(mainTab.ErrInfo);
                     }
@@ -802,7 +802,7 @@ public partial class cESM : BaseDBOperator
         {
             if (esrttab.Created)
             {
-                esrttabrepo.cta(esrttab, m_oDba, wi.RcId);
+                esrttabrepo.CleanCaseData(esrttab, m_oDba, wi.RcId);
             }
         }
 

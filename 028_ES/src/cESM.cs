@@ -403,7 +403,7 @@ public partial class cESM : BaseDBOperator
 
         ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
-        cw drs = drRepo.cey(Enum_DataRef_RefType.eRefInStdFilter, refTabId == 0 ? "" : refTabId.ToString(), refFldIds, "", "");
+        ESDataRefList drs = drRepo._GetRefList(Enum_DataRef_RefType.eRefInStdFilter, refTabId == 0 ? "" : refTabId.ToString(), refFldIds, "", "");
         if (drs == null)
             return "";
         if (drs.Count == 0)
@@ -416,10 +416,10 @@ public partial class cESM : BaseDBOperator
         string refNames = "";
         string curRefNames = "";
         string stdIds = "";
-        foreach (cv eachDataRef in drs)
+        foreach (ESDataRefItem eachDataRef in drs)
         {
-            ownerId = eachDataRef.ceq;
-            refNames = eachDataRef.ces;
+            ownerId = eachDataRef.RefId;
+            refNames = eachDataRef.ObjName;
             if (!stdRefs.ContainsKey(ownerId))
                 stdRefs.Add(ownerId, refNames);
             else
@@ -656,14 +656,14 @@ public partial class cESM : BaseDBOperator
     {
         ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
-        cw drs = drRepo.cey(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
+        ESDataRefList drs = drRepo._GetRefList(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
         // A null result means the lookup failed, so ThrowError is called. An empty result means
         // nothing references the target.
         if (drs == null) { ThrowError(drRepo.ErrInfo); }
         if (drs.Count == 0) { return ""; }
 
         string sRet = "";
-        foreach (cv eachDataRef in drs) { Pubfunc.f_appItemToList(eachDataRef.ceq, ref sRet, ","); }
+        foreach (ESDataRefItem eachDataRef in drs) { Pubfunc.f_appItemToList(eachDataRef.RefId, ref sRet, ","); }
 
         return sRet;
     }
@@ -673,7 +673,7 @@ public partial class cESM : BaseDBOperator
     {
         ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
-        cw drs = drRepo.cey(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
+        ESDataRefList drs = drRepo._GetRefList(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
         if (drs == null) { ThrowError(drRepo.ErrInfo); }
         if (drs.Count == 0) { return ""; }
 
@@ -681,10 +681,10 @@ public partial class cESM : BaseDBOperator
         // refNames is reset only once at least one reference exists. When nothing is found, the
         // caller's value is kept and "" is returned.
         refNames = "";
-        foreach (cv eachDataRef in drs)
+        foreach (ESDataRefItem eachDataRef in drs)
         {
-            Pubfunc.f_appItemToList(eachDataRef.ceq, ref sRet, ",");
-            Pubfunc.f_appItemToList(eachDataRef.ces, ref refNames, ",");
+            Pubfunc.f_appItemToList(eachDataRef.RefId, ref sRet, ",");
+            Pubfunc.f_appItemToList(eachDataRef.ObjName, ref refNames, ",");
         }
 
         return sRet;

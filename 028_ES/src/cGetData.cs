@@ -605,7 +605,7 @@ public class cGetData : BOSet
             {
                 rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref selFlds, ref rowCount, SqlCols_all, SqlTables_all, SqlWhere_all, SqlOrderBy_user, queryParms, st.dbMajorVersion, mbFldsIsNotNull, false);
             }
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, rt.hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, rt.hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -766,7 +766,7 @@ public class cGetData : BOSet
                 rs = _GetData_wfi(dt, ref rowCount, ref hiddenCols, rcIds, wiId, userOpt, pageSize, pageNo, sortName,
                     sortType, dataFilterXml, likeStr, likeFlds);
             }
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, dt.hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, dt.hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -1078,7 +1078,7 @@ public class cGetData : BOSet
             cESParams queryParms = new cESParams();
             IESRecordset rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref sf, ref rowCount
                 , "*", SqlTables_pages, "", SqlOrderBy_user, queryParms, st.dbMajorVersion, false, false);
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -1210,7 +1210,7 @@ public class cGetData : BOSet
             cESParams queryParms = new cESParams();
             IESRecordset rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref selFld, ref rowCount
                 , SqlCols_all, SqlTables_done, SqlWhere_done, SqlOrderBy_user, queryParms, st.dbMajorVersion, false, false);
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)

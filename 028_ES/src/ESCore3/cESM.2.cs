@@ -46,7 +46,7 @@ using System.Security.Cryptography;
                     {
                         // Only created tables get a table object. The Created check at the start
                         // of the sheet loop keeps the dictionary lookup below from missing.
-                        x = table.crj(dba.DBMSType);
+                        x = table.GetExcuBOTable(dba.DBMSType);
                         x.JoinTrans(this);
                         rttName2BO.Add(table.Name, x);
                     }

@@ -2785,7 +2785,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 oExp.JoinTrans(this.m_oDba);
                 // The reference check runs before the transaction starts. A field still referenced
                 // aborts the call with nothing deleted.
-                if (!oExp.cex(Enum_DataRef_ObjType.eObjIsRF, fIDs, false, false))
+                if (!oExp.CanDelete_(ESCore3.Enum_DataRef_ObjType.eObjIsRF, fIDs, false, false))
                 {
                     this.ThrowError(oExp.ErrInfo);
                 }

@@ -146,7 +146,7 @@ using ESBasic;
                         string fldExp = SqlHelper.AddSquareBrackets(f.DtName, m_oDba.DBMSType) + "." + SqlHelper.AddSquareBrackets(f.Name, m_oDba.DBMSType);
                         bool referenced = false;
 
-                        IESRecordset rs = oRefRepo.cfa(m_oDba, f.Id + ":" + f.BaseFldId, false);
+                        IESRecordset rs = oRefRepo.getRefInfo_(m_oDba, f.Id + ":" + f.BaseFldId, false);
                         while (!rs.eof)
                         {
                             Enum_DataRef_RefType refType = (Enum_DataRef_RefType)rs.get_fieldsInt("RefType", 0);
