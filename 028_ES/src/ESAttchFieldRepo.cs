@@ -448,7 +448,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             }
             if (CommitTrans(ref fromOut))
             {
-                x.__setIsNewFalseAndExistsInDBTrue_();
+                x.__n280381b4c8703632d91e387f();
                 return true;
             }
             return false;

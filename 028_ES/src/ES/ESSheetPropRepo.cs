@@ -169,10 +169,10 @@ namespace ES
         /// </summary>
         private void setValue_(ESSheetProp sp, int row = 0)
         {
-            MainTable.SetFldValue("RtId", sp.RtId, sp.RtId0, row);
-            MainTable.SetFldValue("SheetId", sp.Sh, sp.Sh0, row);
-            MainTable.SetFldValue("PropType", sp.PropType, sp.PropType0, row);
-            MainTable.SetFldValue("PropName", sp.PropName, sp.PropName0, row);
+            MainTable.SetFldValue("RtId", sp.RtId, sp._RtId, row);
+            MainTable.SetFldValue("SheetId", sp.Sh, sp._Sh, row);
+            MainTable.SetFldValue("PropType", sp.PropType, sp._PropType, row);
+            MainTable.SetFldValue("PropName", sp.PropName, sp._PropName, row);
             MainTable.SetFldValue("PropValue1", sp.PropValue1, row, false);
             MainTable.SetFldValue("PropValue2", sp.PropValue2, row, false);
             MainTable.SetFldValue("DisplayValue", sp.DisplayValue, row, false);
@@ -188,11 +188,11 @@ namespace ES
             BOTable sub = SubTable("ES_TmpWaterMarking");
 
             oWm.RtId = sub.GetFldValue<string>("RtId", row);
-            oWm.RtId0 = oWm.RtId;
+            oWm._RtId = oWm.RtId;
             oWm.ExistsInDB = true;
 
             oWm.SheetId = sub.GetFldValue<int>("SheetId", row);
-            oWm.SheetId0 = oWm.SheetId;
+            oWm._SheetId = oWm.SheetId;
             oWm.UseFor = (CESEnum_WaterMarkingUseFor)sub.GetFldValue<int>("UseFor", row);
             oWm.WaterMarking.Word = sub.GetFldValue<string>("WaterMarkingContent", row);
             oWm.WaterMarking.FontName = sub.GetFldValue<string>("WaterMarkingFontName", row);
@@ -207,7 +207,7 @@ namespace ES
             string imageHex = sub.GetFldSource("WaterMarkingImage", row);
             // A null or empty blob leaves Image as a new ESWaterMarking has it.
             if (!string.IsNullOrEmpty(imageHex))
-                oWm.WaterMarking.Image = ESWaterMarking.ConvertFromByte(imageHex);
+                oWm.WaterMarking.Image = ESWaterMarking.Base64ToBitmap(imageHex);
             oWm.WaterMarking.ImageFormat = sub.GetFldValue<string>("WaterMarkingImageFormat", row);
             oWm.WaterMarking.Position = sub.GetFldValue<int>("WaterMarkingPosition", row);
 
@@ -224,16 +224,16 @@ namespace ES
         {
             ESSheetProp sp = new ESSheetProp();
             sp.RtId = MainTable.GetFldValue<string>("RtId", row);
-            sp.RtId0 = sp.RtId;
+            sp._RtId = sp.RtId;
             sp.PropType = MainTable.GetFldValue<int>("PropType", row);
-            sp.PropType0 = sp.PropType;
+            sp._PropType = sp.PropType;
             sp.PropName = MainTable.GetFldValue<string>("PropName", row);
-            sp.PropName0 = sp.PropName;
+            sp._PropName = sp.PropName;
             sp.PropValue1 = MainTable.GetFldValue<string>("PropValue1", row);
             sp.PropValue2 = MainTable.GetFldValue<string>("PropValue2", row);
             sp.DisplayValue = MainTable.GetFldValue<string>("DisplayValue", row);
             sp.Sh = MainTable.GetFldValue<int>("SheetId", row);
-            sp.Sh0 = sp.Sh;
+            sp._Sh = sp.Sh;
             return sp; 
         }
         /// <summary>
@@ -243,15 +243,15 @@ namespace ES
         private void setWaterMarkingContent(ESWaterMarking oWm, int row = 0)
         {
             BOTable subT = SubTable("ES_TmpWaterMarking");
-            subT.SetFldValue("RtId", oWm.RtId, oWm.RtId0, row);
-            subT.SetFldValue("SheetId", oWm.SheetId, oWm.SheetId0, row);
+            subT.SetFldValue("RtId", oWm.RtId, oWm._RtId, row);
+            subT.SetFldValue("SheetId", oWm.SheetId, oWm._SheetId, row);
             subT.SetFldValue("WaterMarkingStyle", oWm.WaterMarking.Type, row, false);
             subT.SetFldValue("WaterMarkingContent", oWm.WaterMarking.Word, row, false);
             subT.SetFldValue("WaterMarkingFontName", oWm.WaterMarking.FontName, row, false);
             subT.SetFldValue("WaterMarkingFontSize", oWm.WaterMarking.FontSize, row, false);
             subT.SetFldValue("WaterMarkingFontColor", oWm.WaterMarking.FontColor.ToArgb(), row, false);
             subT.SetFldValue("WaterMarkingAngle", oWm.WaterMarking.Angle, row, false);
-            string imageHex = ESWaterMarking.ConvertToByte(oWm.WaterMarking.Image, oWm.WaterMarking.ImageFormat);
+            string imageHex = ESWaterMarking.BitmapToBase64(oWm.WaterMarking.Image, oWm.WaterMarking.ImageFormat);
 
             // With no image the field is stored as null, not as an empty blob.
             if (string.IsNullOrEmpty(imageHex))
@@ -596,7 +596,7 @@ namespace ES
                         SetErr(Subtable.ErrInfo);
                         return false;
                     }
-                    x.RefurbishStatus();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 else
                 {
