@@ -31,7 +31,7 @@ public class cGetData : BOSet
             ThrowError(string.Format("Table {0} is not defined.", tname));
         }
         ESRtTable t = ts.Item(tname);
-        joinType = t.hlr;
+        joinType = t.JoinTypeStr;
         initMainTable(t, ref orderBy, ref hiddenCols, ref attchJoin, fromMobile, false);
         ClearSubTables();
         foreach (ESRtTable o in ts)
@@ -110,13 +110,13 @@ public class cGetData : BOSet
         {
             return;
         }
-        if (lp.ContainsKey(t.Name))
+        if (m_SubTables.ContainsKey(t.Name))
         {
             return;
         }
         string hc = "";
         AddSubTable(t.Name, t.RefName, "", "dt_" + t.Id.ToString(), t.Style == CESEnum_TabStyle.simple, Enum_SaveAction.none, Enum_RelaType.One2Many, "", "");
-        BOTable bot = lp[t.Name];
+        BOTable bot = m_SubTables[t.Name];
         string ac = "";
         setTableFld(t, ref bot, ref hc, ref hc, ref ac, true, false, true, false);
         m_hSubTableProp[t.Name].AttchJoin = ac;
@@ -1340,7 +1340,7 @@ public class cGetData : BOSet
             bool canSearch = true;
             string tmpSqls = "";
             IESRecordset countRs = null;
-            foreach (BOTable subBot in lp.Values)
+            foreach (BOTable subBot in m_SubTables.Values)
             {
                 if (!subBot.TableAlias.StartsWith("dt_"))
                 {
@@ -1690,7 +1690,7 @@ public class cGetData : BOSet
             }
             else
             {
-                if (!lp.ContainsKey(tRealName))
+                if (!m_SubTables.ContainsKey(tRealName))
                 {
                     continue;
                 }
