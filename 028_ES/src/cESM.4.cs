@@ -744,7 +744,7 @@ public partial class cESM : BaseDBOperator
             string logString2 = "";
             logString1 = base.GetErrMsg(35549, new string[0]);
             logString2 = logString1 + ":" + tasksString;
-            base.DBHelper.LogAction(this.m_oDba, this.m_oConnState, logString1, logString2);
+            DBHelper.LogAction(this.m_oDba, this.m_oConnState, logString1, logString2);
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)
             {
@@ -803,7 +803,7 @@ public partial class cESM : BaseDBOperator
             {
                 this.acy(ids[i], ref delWiIds, ref saveResult);
             }
-            this.adi(delWiIds, m_oDba);
+            this.delSmQSend(delWiIds, m_oDba);
 
             cRepCaseRepo cbir = new cRepCaseRepo();
             cbir.JoinTrans(this);
@@ -823,7 +823,7 @@ public partial class cESM : BaseDBOperator
                 return true;
             }
             this.InsertSyncQueue(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
-            this.ade(this.yr);
+            this.PackDeletedRules(this.yr);
             this.zj.AddDelCases(rcIds_parallel_all, false, "");
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)

@@ -736,7 +736,7 @@ public partial class cESM : BaseDBOperator
                 esaidrepo.JoinTrans(this);
                 esaidrepo.FreeUsed_(m_oDba, "", delWiIds);
 #if !WebMode
-                adi(delWiIds, m_oDba);
+                delSmQSend(delWiIds, m_oDba);
 #endif
             }
 

@@ -427,7 +427,7 @@ using CLDBCommon;
                     ESStdAutoIdRepo repo = new ESStdAutoIdRepo();
                     repo.JoinTrans(this);
                     repo.FreeUsed_(m_oDba, "", delIds);
-                    adi(delIds, m_oDba);
+                    delSmQSend(delIds, m_oDba);
                 }
                 // newWiId is empty when no earlier work item was rebuilt, and then no one is
                 // notified.
