@@ -328,8 +328,8 @@ public class DBQry : BOSet
     }
     public string SourceFilePath
     {
-        get { return MainTable.m_sourceName; }
-        set { MainTable.m_sourceName = value; }
+        get { return MainTable.SourceFilePath; }
+        set { MainTable.SourceFilePath = value; }
     }
     public int RecordNum
     {

@@ -424,7 +424,7 @@ public class ESQryRepo : cBORepo
     {
         //BO -> BOTables
         cBO bo = (cBO)x;
-        bo.va(bo.DesignerIds, bo.DesignerNames, false, false, false);
+        bo.initDgnAcl(bo.DesignerIds, bo.DesignerNames, false, false, false);
         _SetBO0(ref bo);
 
         int rowId = 0;
@@ -1006,7 +1006,7 @@ public class ESQryRepo : cBORepo
     {
         ClearValues();
         MainTable.SetFldValue("ObjName", x.Name, x.Name_0, 0);
-        MainTable.SetFldValue("ObjNo", x.No, x.ut, 0);
+        MainTable.SetFldValue("ObjNo", x.No, x.checkoutRowNoSn, 0);
         // Checks name and number against other objects of type 2, the type that GetAll and GetAcl
         // use for queries.
         MainTable.SetFldValue("ObjType", 2, 2, 0);
@@ -1678,7 +1678,7 @@ public class ESQryRepo : cBORepo
                 
             }
             s = " or ";
-            tmpClause = SqlHelper.gra(c1, ref paras, s, now, st.dbmsType);
+            tmpClause = SqlHelper.Cond2WhereExpr(c1, ref paras, s, now, st.dbmsType);
             condClause += c1.LeftBracket;
             condClause += tmpClause;
             condClause += c1.RightBracket;

@@ -695,7 +695,7 @@ public class ESRtFieldsWord : BOList<ESRtFieldWord>
                         // caller must keep fldNames matching fldIds.
                         if ( !string.IsNullOrEmpty(fldNames))
                         {
-                            DBHelper.DropFld(m_oDba,x.Name, fldNames);
+                            DBHelper.DropFlds(m_oDba,x.Name, fldNames);
                         }
                     }
                     return this.CommitTrans(ref blIsTrans);

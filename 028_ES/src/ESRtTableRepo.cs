@@ -650,7 +650,7 @@ public class ESRtTableRepo : BOSet
 
 			ESDBIndexRepo dbIndex = new ESDBIndexRepo();
 			dbIndex.JoinTrans(m_oDba);
-			if (!dbIndex.DeleteByDtId(x.DtId))
+			if (!dbIndex.Delete(x.DtId))
 			{
 				SetErr(dbIndex.ErrInfo);
 				return false;
@@ -1197,13 +1197,13 @@ public class ESRtTableRepo : BOSet
 		}
 		cRuleDelCaseRepo actRepo = new cRuleDelCaseRepo();
 		actRepo.Connect(m_oConnState);
-		if (!actRepo.DeleteGt(actIds, "", ""))
+		if (!actRepo.RefreshSpec_(actIds, "", ""))
 		{
 			ThrowError(actRepo.ErrInfo);
 		}
 		cRuleDelDetailRepo ardRepo = new cRuleDelDetailRepo();
 		ardRepo.Connect(m_oConnState);
-		if (!ardRepo.DeleteGd(actIds, "", ""))
+		if (!ardRepo.RefreshSpec_(actIds, "", ""))
 		{
 			ThrowError(ardRepo.ErrInfo);
 		}

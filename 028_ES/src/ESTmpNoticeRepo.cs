@@ -296,7 +296,7 @@ public class ESTmpNoticeRepo : BOSet
         runImp.RtId = rtId;
         runImp.FilterCond = cond;
         runImp.UseIsNull = false;
-        strFilter = runImp.asg(m_oConnState, refIdMapOperator, userName);
+        strFilter = runImp._MakeRowForRuleSpec(m_oConnState, refIdMapOperator, userName);
         if (string.IsNullOrEmpty(strFilter))
             ThrowError(runImp.ErrInfo);
         //修改替换了IdMapOperator内容就去取出来以免作业中库对应的规则编码不同步

@@ -1131,7 +1131,7 @@ public class ESTmpWordRepo : cBORepo
             rrepo.JoinTrans(this.m_oDba);
             // References held by rule bases, locks, custom queries and table access are removed
             // first, inside the same transaction. A failure throws and nothing is committed.
-            if (!rrepo.DeleteRefsInRuleBaseRTs_CommonFieldDef(x.RtId))
+            if (!rrepo.DelByRt(x.RtId))
                 ThrowError(rrepo.ErrInfo);
 
             dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, x.RtId);
@@ -1568,7 +1568,7 @@ public class ESTmpWordRepo : cBORepo
         BOTable rt = SubTable("ES_TmpAdd");
         rt.ClearValuesAndFilter();
         rt.SetFilter("RtId", rtId);
-        rt.BlobWorkDir = kkWkDir;
+        rt.SourceFilePath = kkWkDir;
         if (!rt.GetOne("TmpFile"))
             ThrowError(rt.ErrInfo);
 

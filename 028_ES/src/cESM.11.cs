@@ -541,7 +541,7 @@ public partial class cESM : BaseDBOperator
     private void InsertSyncQueue(CESEnum_SyncQueueOp op, string db, string rtId, string rcId = "", string wiId = "", string backData = "", string nextWfts = "", bool undoNext = false, int wftId = 0, string ruleParam = "")
     {
         // Each return before the loop means no queue entry is written for this call.
-        if (!DBHelper.gng(dba))
+        if (!DBHelper.IsUseSync(dba))
         {
             return;
         }

@@ -35,12 +35,12 @@ public partial class cESM : BaseDBOperator
             case Enum_RuleType.eRuleUpd:
                 cRuleUpdRepo cRuleUpdRepo = new cRuleUpdRepo();
                 cRuleUpdRepo.Connect(base.m_oDba);
-                manners = cRuleUpdRepo.azs(rule.RuleId);
+                manners = cRuleUpdRepo.getSetMannerById(rule.RuleId);
                 break;
             case Enum_RuleType.eRuleInsDetail:
                 cRuleInsDetailRepo cRuleInsDetailRepo = new cRuleInsDetailRepo();
                 cRuleInsDetailRepo.Connect(base.m_oDba);
-                manners = cRuleInsDetailRepo.asw(rule.RuleId);
+                manners = cRuleInsDetailRepo.GetManner_(rule.RuleId);
                 break;
             default:
                 break;

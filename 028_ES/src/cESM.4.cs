@@ -45,7 +45,7 @@ public partial class cESM : BaseDBOperator
             fillManner = crwar.FillMannerReq;
             distinctFromSelf = crwar.IsDistinctFromSelf;
             esWa = crwar.WebApiDest;
-            expr = crwar.hkp;
+            expr = crwar.m_oRuleSpec;
         }
         else
         {

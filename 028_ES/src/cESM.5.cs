@@ -399,7 +399,7 @@ using CLDBCommon;
             {
                 cRuleBaseRepo rep = new cRuleBaseRepo();
                 rep.Connect(this.m_oConnState, "", "");
-                cls = rep.getRuleBases(rtId, alType, trans); //获取规则对象
+                cls = rep.GetUpdRulesByRt(rtId, alType, trans); //获取规则对象
                 if (cls == null) ThrowError(rep.ErrInfo);
             }
 
@@ -431,7 +431,7 @@ using CLDBCommon;
             ClearErr();
             try
             {
-                yt.init();
+                yt.gyl();
                 // yr is packed once after the reversal, so it is cleared first to avoid packing
                 // rules left from an earlier call.
                 yr.Clear();
@@ -518,7 +518,7 @@ using CLDBCommon;
             if (wiSet == null)
             {
                 wiSet = new cWorkItems();
-                lg= yt.getOne(wiId, ref wiSet);
+                lg= yt.CanUndo(wiId, ref wiSet);
                 if (checkExists && !lg) ThrowError(yt.ErrInfo);
             }
             cWorkItem wi = wiSet.Item(wiId);
@@ -535,7 +535,7 @@ using CLDBCommon;
             CreateCalFld(rtId, rcId, piTmpId, false, null, true);
             // Removing the item updates wiSet, delWiIds and delRcIds for the caller; a failure
             // aborts the undo.
-            if (!yt.DeleteWiFromList(wi, ref wiSet, ref delWiIds, ref delRcIds, oneStep))
+            if (!yt.UndoWorkitem(wi, ref wiSet, ref delWiIds, ref delRcIds, oneStep))
             {
                 ThrowError(yt.ErrInfo);
             }
@@ -553,15 +553,15 @@ using CLDBCommon;
         {
             string rcId;
             string rcIds = "";
-            cWorkItem startWi = yt.getWorkItem(wiId);
+            cWorkItem startWi = yt.GetWorkItem(wiId);
             rcId = startWi.RcId;
             string piId = "";
             cWorkItemRepo wiRep = new cWorkItemRepo();
             wiRep.JoinTrans(this);
             rcIds = rcId;
-            wiRep.getNextRcIds(rcId, ref rcIds);
+            wiRep.getLinkedRcIds(rcId, ref rcIds);
             string keepRcIds = "";
-            wiRep.getKeepRcIds(startWi.RcId, ref keepRcIds);
+            wiRep.getParallelRcIds(startWi.RcId, ref keepRcIds);
             string[] ids = rcIds.Split(',');
             // Records are walked from the end of the list, so records created by later steps are
             // undone before the earlier records they came from.
@@ -572,7 +572,7 @@ using CLDBCommon;
                 // handles the start record itself.
                 if (ids[p] != rcId && Pubfunc.ItemExists(ids[p], keepRcIds, ",")) continue;
                 wiSet = new cWorkItems();
-                wiRep.getWorkItemsByRcId(ids[p], ref piId, ref wiSet);
+                wiRep.getRcWorkItems(ids[p], ref piId, ref wiSet);
                 if (wiSet.Count == 0) continue;
                 // A record created by a later step is removed together with its whole process, and
                 // its id is reported back through delRcIds.
@@ -606,7 +606,7 @@ using CLDBCommon;
                         {
                             //并行分支的其他工作项一并撤消
                             cWorkItems branches = new cWorkItems();
-                            wiRep.getParallelWorkItems(wi.SourceWiId, ref branches);
+                            wiRep.getNextWis(wi.SourceWiId, ref branches);
                             foreach (cWorkItem branch in branches)
                             {
                                 if (branch.WiId == wi.WiId || branch.WiId == wi.SourceWiId) continue;
@@ -648,7 +648,7 @@ using CLDBCommon;
         /// <returns></returns>
         public bool NextStepsHasCom(string wiId)
         {
-            return yt.NextStepsHasCom(wiId);
+            return yt.HasDoneWorkItem(wiId);
         }
 
 

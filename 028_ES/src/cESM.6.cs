@@ -491,12 +491,12 @@ public partial class cESM : BaseDBOperator
 
             // A shared checkout is confirmed only when the encrypted cloud-docs suite is in use.
             // Otherwise a shared open falls through to the error path below.
-            if (base.Project != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
+            if (base.dba != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
             {
                 if (enableShareDoc && iESRecordset.get_fieldsInt("OpenState") == 2 && iESRecordset.get_fieldsInt("OpenBy") == userId)
                 {
                     ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();
-                    eSShareDocRepo.Connect(base.Project);
+                    eSShareDocRepo.Connect(base.dba);
                     eSShareDocRepo.CheckOut(rcId, userId, userName, openTime);
                     return true;
                 }
@@ -564,12 +564,12 @@ public partial class cESM : BaseDBOperator
                 return true;
             }
 
-            if (base.Project != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
+            if (base.dba != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
             {
                 if (enableShareDoc && iESRecordset.get_fieldsInt("State") == 0 && iESRecordset.get_fieldsInt("CheckoutBy") == userId)
                 {
                     ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();
-                    eSShareDocRepo.Connect(base.Project);
+                    eSShareDocRepo.Connect(base.dba);
                     eSShareDocRepo.CheckOut(rcId, userId, userName, iESRecordset.get_fieldsDate("OpenTime"));
                     return true;
                 }

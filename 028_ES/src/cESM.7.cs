@@ -156,7 +156,7 @@ public partial class cESM : BaseDBOperator
             }
             else
             {
-                yo.ajo.Add(RulePubFunc.cst_SysVar_Starter, yt.han(rcId));
+                yo.ajo.Add(RulePubFunc.cst_SysVar_Starter, yt.GetStarterName(rcId));
             }
         }
 

@@ -24,7 +24,7 @@ public partial class cESM : BaseDBOperator
 		cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
 		cWorkItemRepo.Connect(m_oDba);
 		// The template id and name of the first work item are used for every item in the batch.
-		cWorkItem cWorkItem = cWorkItemRepo.GetById(array[0]);
+		cWorkItem cWorkItem = cWorkItemRepo.GetOne(array[0]);
 		if (cWorkItem == null)
 		{
 			ThrowError(cWorkItemRepo.ErrInfo);
@@ -571,7 +571,7 @@ public partial class cESM : BaseDBOperator
 		{
 			cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
 			cWorkItemRepo.Connect(m_oDba);
-			cWorkItem cWorkItem = cWorkItemRepo.GetById(wiIds);
+			cWorkItem cWorkItem = cWorkItemRepo.GetOne(wiIds);
 			// wiIds is looked up as a single work item id here.
 			toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
 		}

@@ -342,7 +342,7 @@ public partial class cESM : BaseDBOperator
     {
         // Rows with the same RtId must come one after another. A RtId that shows up again after a
         // different one would be added to the dictionary a second time, and Dictionary.Add throws.
-        var obDT = this.yt.hag(autoCommit);
+        var obDT = this.yt.GetAutoCommitTable(autoCommit);
         Dictionary<string, string> dct意义待定 = new Dictionary<string, string>();
 
         // An empty result yields an empty dictionary, and the caller then returns true at once.

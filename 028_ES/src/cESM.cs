@@ -490,32 +490,32 @@ public partial class cESM : BaseDBOperator
         repo.JoinTrans(this);
         // Each rule kind is rewritten in turn, and the first failure aborts the remaining kinds
         // through ThrowError.
-        if (!repo.ayp(refIds, refDBTableIds, tables))
+        if (!repo.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
 
         cRuleUpdRepo up = new cRuleUpdRepo();
         up.JoinTrans(this);
-        if (!up.azr(refIds, refDBTableIds, tables))
+        if (!up.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(up.ErrInfo);
 
         cRuleNewCaseRepo nc = new cRuleNewCaseRepo();
         nc.JoinTrans(this);
-        if (!nc.auf(refIds, refDBTableIds, tables))
+        if (!nc.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(nc.ErrInfo);
 
         cRuleDelCaseRepo dc = new cRuleDelCaseRepo();
         dc.JoinTrans(this);
-        if (!dc.art(refIds, refDBTableIds, tables))
+        if (!dc.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(dc.ErrInfo);
 
         cRuleInsDetailRepo ndt = new cRuleInsDetailRepo();
         ndt.JoinTrans(this);
-        if (!ndt.asu(refIds, refDBTableIds, tables))
+        if (!ndt.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(ndt.ErrInfo);
 
         cRuleDelDetailRepo dt = new cRuleDelDetailRepo();
         dt.JoinTrans(this);
-        if (!dt.asd(refIds, refDBTableIds, tables))
+        if (!dt.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(dt.ErrInfo);
 
         cRuleInsDTRepo ndd = new cRuleInsDTRepo();
@@ -525,22 +525,22 @@ public partial class cESM : BaseDBOperator
 
         cRuleWebApiReaderRepo wr = new cRuleWebApiReaderRepo();
         wr.JoinTrans(this);
-        if (!wr.bbb(refIds, refDBTableIds, tables))
+        if (!wr.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(wr.ErrInfo);
 
         cRuleWebApiWriterRepo ww = new cRuleWebApiWriterRepo();
         ww.JoinTrans(this);
-        if (!ww.bbq(refIds, refDBTableIds, tables))
+        if (!ww.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(ww.ErrInfo);
         
         cRuleProceduresRepo pd = new cRuleProceduresRepo();
         pd.JoinTrans(this);
-        if (!pd.awv(refIds, refDBTableIds, tables))
+        if (!pd._ReplaceSpecs(refIds, refDBTableIds, tables))
             ThrowError(pd.ErrInfo);
         
         cRuleNewWordRepo nw = new cRuleNewWordRepo();
         nw.JoinTrans(this);
-        if (!nw.aut(refIds, refDBTableIds, tables))
+        if (!nw.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(nw.ErrInfo);
     }
 

@@ -88,7 +88,7 @@ public class cNFSServer : BOItem
 
     public string DecrpytWinUserPwd(string pwd)
     {
-        return DBHelper.gmy(pwd, WinUserPwdKey);
+        return DBHelper.DecryptWithCipher(pwd, WinUserPwdKey);
     }
 
     private const string WinUserPwdKey = "YOUR_SM4_KEY";

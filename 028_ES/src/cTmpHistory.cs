@@ -252,7 +252,7 @@ public class cTmpHistoryRepo:BOSet
         {
             Directory.CreateDirectory(tmpDir);
         }
-        MainTable.ConnectWord = wkDir;
+        MainTable.SourceFilePath = wkDir;
         //读取历史表单文件到工作目录下
         string file1 = MainTable.GetFldSource("TmpFile");
         if (string.IsNullOrEmpty(file1))

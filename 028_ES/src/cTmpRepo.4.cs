@@ -645,7 +645,7 @@ public partial class cTmpRepo : cBORepo
         obj.JoinCond = joinCond;
         obj.UseIsNull = true;
         // An empty result is treated as failure and raises the rule object's error.
-        ret = obj.ayz(m_oConnState, currRtt, currRtf, true);
+        ret = obj.GetSpecXml(m_oConnState, currRtt, currRtf, true);
         if (string.IsNullOrEmpty(ret))
         {
             ThrowError(obj.ErrInfo);
@@ -885,7 +885,7 @@ public partial class cTmpRepo : cBORepo
         }
         // Points the blob read at saveDir. GetFldSource then returns the local path of the file
         // that was written there.
-        subTable.hkj = saveDir;
+        subTable.SourceFilePath = saveDir;
         if (!subTable.GetOne("TmpFile"))
         {
             ThrowError(subTable.ErrInfo);
@@ -957,7 +957,7 @@ public partial class cTmpRepo : cBORepo
             }
             cRuleBaseRepo cRuleBaseRepo = new cRuleBaseRepo();
             cRuleBaseRepo.JoinTrans(this);
-            if (!cRuleBaseRepo.aqu(rtId))
+            if (!cRuleBaseRepo.DelByRt(rtId))
             {
                 ThrowError(cRuleBaseRepo.ErrInfo);
             }

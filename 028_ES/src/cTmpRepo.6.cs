@@ -151,7 +151,7 @@ public partial class cTmpRepo : cBORepo
         FormState.Dts = dts;
         FormState.JoinCond = joinCond;
 
-        sp = FormState.asg(m_oConnState, kkGuid, clientGuid);
+        sp = FormState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
         if (string.IsNullOrEmpty(sp))
         {
             if (usage == Enum_esExpUseFor.esLockExp || usage == Enum_esExpUseFor.eslockDeleteExp)
@@ -242,7 +242,7 @@ public partial class cTmpRepo : cBORepo
                 frmState.Dts = dts;
                 frmState.JoinCond = joinCond;
 
-                sp = frmState.asg(m_oConnState, kkGuid, clientGuid);
+                sp = frmState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
                 if (string.IsNullOrEmpty(sp))
                 {
                     ThrowError(frmState.ErrInfo);
@@ -270,7 +270,7 @@ public partial class cTmpRepo : cBORepo
                 frmState.Dts = dts;
                 frmState.JoinCond = joinCond;
 
-                sp = frmState.asg(m_oConnState, kkGuid, clientGuid);
+                sp = frmState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
                 if (string.IsNullOrEmpty(sp))
                 {
                     ThrowError(frmState.ErrInfo);
@@ -297,7 +297,7 @@ public partial class cTmpRepo : cBORepo
                 frmState.Dts = dts;
                 frmState.JoinCond = joinCond;
 
-                sp = frmState.asg(m_oConnState, kkGuid, clientGuid);
+                sp = frmState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
                 if (string.IsNullOrEmpty(sp))
                 {
                     ThrowError(frmState.ErrInfo);
@@ -978,7 +978,7 @@ public partial class cTmpRepo : cBORepo
     internal void MoveTmpPics(string rtId)
     {
         BOTable btmPic = SubTable("ES_TmpPic");
-        btmPic.kkWk = DBHelper.GetKKWkDir(m_oConnState);
+        btmPic.SourceFilePath = DBHelper.GetKKWkDir(m_oConnState);
         btmPic.ClearValuesAndFilter();
         btmPic.SetFilter("RtId", rtId);
 
@@ -999,7 +999,7 @@ public partial class cTmpRepo : cBORepo
             picNO = btmPic.GetFldValue<string>("PicNo", i);
             fileType = btmPic.GetFldValue<string>("FileType", i);
             sourcePath = (string)btmPic.GetFldSource("Img", i);
-            nweFilePath = btmPic.kkWk + Path.DirectorySeparatorChar + picNO + fileType;
+            nweFilePath = btmPic.SourceFilePath + Path.DirectorySeparatorChar + picNO + fileType;
 
             // A file already in the work folder is left in place. The copy and delete errors are
             // ignored, so the source is deleted even when the copy failed.

@@ -422,7 +422,7 @@ using System.Collections.Generic;
                             break;
                         }
                     }
-                    if (yv != CESEnum_IMesop.unknown)
+                    if (yv != CESEnum_IMesop.esopNone)
                     {
                         // 同步消息到服务端
                         cIMA.SendMsgNotify(st, yv);
@@ -518,7 +518,7 @@ using System.Collections.Generic;
                 // 转换字段
                 cRuleBaseRepo ruleRepo = new cRuleBaseRepo();
                 ruleRepo.Connect(st, "", "");
-                ruleRepo.aqw(rules);
+                ruleRepo._CheckUpdRtDataEncrypt(rules);
                 // 需要重新保存的单据标识
                 string reSaveIds = "";
                 foreach (cRuleBase rule in rules)
@@ -539,7 +539,7 @@ using System.Collections.Generic;
                     rs = null;
                     // New-document rules run only for unannounced or web logins. Every other rule
                     // type always runs.
-                    if (rule.RuleType != Enum_RuleType.eRuleNewWord || m_oConnState.loginInfo.loginType == CESEnum_LoginType.unannounced || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
+                    if (rule.RuleType != Enum_RuleType.eRuleNewWord || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                     {
                         if (!agent.alo(rule, dataIn, ref rs, ref reSaveIds, serverSide, isLocal))
                         {

@@ -289,7 +289,7 @@ namespace ESCore
                     oRuleRcId.Dts = sDts;
                     oRuleRcId.JoinCond = sJoin ;
                     
-                    sExpRes = oRuleRcId.GetCompileString(m_oConnState, sUserName, sRoleName, true);
+                    sExpRes = oRuleRcId.GetSpecXml(m_oConnState, sUserName, sRoleName, true);
                     // An empty compile result counts as failure and throws. ES_Acl is only written
                     // after the loop, so none of this call's ACL changes reach the database.
                     if (string.IsNullOrEmpty(sExpRes))
@@ -375,7 +375,7 @@ namespace ESCore
                     oRuleChgState.FilterCond = sFilter;
                     oRuleChgState.Dts = sDts;
                     oRuleChgState.JoinCond = sJoin;
-                    sExpRes = oRuleChgState.GetCompileString(m_oConnState,sUserName,sRoleName);
+                    sExpRes = oRuleChgState._MakeRowForRuleSpec(m_oConnState,sUserName,sRoleName);
                     if (string.IsNullOrEmpty(sExpRes))
                         ThrowError(oRuleChgState.ErrInfo);
 
@@ -399,7 +399,7 @@ namespace ESCore
                     oRuleChgState.FilterCond = sFilter;
                     oRuleChgState.Dts = sDts;
                     oRuleChgState.JoinCond = sJoin;
-                    sExpRes = oRuleChgState.GetCompileString(m_oConnState, sUserName, sRoleName);
+                    sExpRes = oRuleChgState._MakeRowForRuleSpec(m_oConnState, sUserName, sRoleName);
                     if (string.IsNullOrEmpty(sExpRes))
                         ThrowError(oRuleChgState.ErrInfo);
                     MainTable.SetFldValue("LockDeleteExpText", oRuleChgState.FilterCond, j);
@@ -419,7 +419,7 @@ namespace ESCore
                     oRuleChgState.FilterCond = sFilter;
                     oRuleChgState.Dts = sDts;
                     oRuleChgState.JoinCond = sJoin;
-                    sExpRes = oRuleChgState.GetCompileString(m_oConnState, sUserName, sRoleName);
+                    sExpRes = oRuleChgState._MakeRowForRuleSpec(m_oConnState, sUserName, sRoleName);
                     if (string.IsNullOrEmpty(sExpRes))
                         ThrowError(oRuleChgState.ErrInfo);
                     MainTable.SetFldValue("HidExpText", oRuleChgState.FilterCond, j);

@@ -174,7 +174,7 @@ namespace ESCore3
                            + "from ES_v_TmpClassTree t,ES_v_DesignerMenu m where t.ChildPath = m.Path and m.userId = ? Order by t.\"Level\",t.OrdNum ";
                 }
                 cESParams argParam = new cESParams();
-                this.DBHelper.SetCol(ref argParam, "userId", userId, ESDataTypes.Int32, false);
+                DBHelper.SetCol(ref argParam, "userId", userId, ESDataTypes.Int32, false);
                 IESRecordset rst = null;
 
                 ESTmpClasss items = new ESTmpClasss();
@@ -218,7 +218,7 @@ namespace ESCore3
 
             ClearValuesAndFilter();
             cESParams argParam = new cESParams();
-            this.DBHelper.SetCol(ref argParam, "fullName", fullName, ESDataTypes.String, false);
+            DBHelper.SetCol(ref argParam, "fullName", fullName, ESDataTypes.String, false);
 
             string strSql = "select {3} * from ES_v_TmpClass where {0} like FullName+'%' ESCAPE ''''  order by {1} desc, {2} desc {4}";
             if (this.DBMSType2 != DBMSTypes.Access)
@@ -284,7 +284,7 @@ namespace ESCore3
         /// </summary>
         public bool AddItem(ref ESTmpClass x)
         {
-            x.ClassId = this.DBHelper.GetSysId(this.m_oDba, CESEnum_SysId.SysIdTmpClass, 1);
+            x.ClassId = DBHelper.GetSysId(this.m_oDba, CESEnum_SysId.SysIdTmpClass, 1);
             x.RefreshDesigner_(m_oConnState);
             this.ClearValues();
             // SuperId 0 stands for a root category and is stored as null by ToMainTable, so root

@@ -189,11 +189,11 @@ namespace ESCore3
 
             int fldLen = 500;
 
-            this.AddFldInMain("Id", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, true);
-            this.AddFldInMain("TmpProtectPwd", ESDataTypes.Str, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", fldLen, false);
-            this.AddFldInMain("DelTmpNeedPwd", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, false);
-            this.AddFldInMain("DelTmpDataNeedPwd", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, false);
-            this.AddFldInMain("AllowUnprotect", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, false);
+            this.AddFldInMain("Id", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true);
+            this.AddFldInMain("TmpProtectPwd", ESDataTypes.Str, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", fldLen, false);
+            this.AddFldInMain("DelTmpNeedPwd", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false);
+            this.AddFldInMain("DelTmpDataNeedPwd", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false);
+            this.AddFldInMain("AllowUnprotect", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false);
 
             this.AddFldInMain("DelAppNeedPwd", ESDataTypes.Int, "", "", 0, false);
             this.AddFldInMain("DelPwd", ESDataTypes.Str, "", "", 500, false);

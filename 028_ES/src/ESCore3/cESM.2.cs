@@ -322,7 +322,7 @@ using System.Security.Cryptography;
 
                 // Renames are applied after the save and inside the same transaction, so a failure
                 // here undoes the save as well.
-                if (modifyField) zv(dt.Name, oldName, strModifiedFlds, 0, "", 0, "");
+                if (modifyField) RedefineRules(dt.Name, oldName, strModifiedFlds, 0, "", 0, "");
 
                 return CommitTrans(ref transPending);
             }

@@ -265,7 +265,7 @@ using CLDBCommon;
                         }
                         else
                         {
-                            yt.gzc(yj, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
+                            yt._GetTaskUsers(yj, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
                         }
                         foreach (CESType_wftAuthScope oScope in oTask.Auth.Scopes)
                         {
@@ -401,7 +401,7 @@ using CLDBCommon;
             adb();
             try
             {
-                cWorkItem oWi = yt.hah(wiId);
+                cWorkItem oWi = yt.GetWorkItem(wiId);
                 // Raises error 35520 when the work item may not be sent back.
                 if (!oWi.CanReturn)
                 {
@@ -433,7 +433,7 @@ using CLDBCommon;
                 // notified.
                 if (!string.IsNullOrEmpty(newWiId))
                 {
-                    oWi = yt.hah(newWiId);
+                    oWi = yt.GetWorkItem(newWiId);
 
                     //撤退的时候发送消息
                     cWorkflowRepo repo = new cWorkflowRepo();
@@ -458,7 +458,7 @@ using CLDBCommon;
                                 oRs.MoveNext();
                             }
                         }
-                        oWi.hgy = receiUserIds;
+                        oWi.toId = receiUserIds;
                         yt._CreateWi_Notice(yj, oTask, ref oWi, kk, oWi.Desc, null, null,null,null,CESEnum_ImQSourceType.wfBack);
                     }
                 }
@@ -778,7 +778,7 @@ using CLDBCommon;
             {
                 BeginTrans(ref inTrans);
                 // A failed release throws, so nothing is committed.
-                if (!yt.hai(wiId))
+                if (!yt.ReleaseWorkitem(wiId))
                 {
                     ThrowError(yt.ErrInfo);
                 }
@@ -810,11 +810,8 @@ using CLDBCommon;
                 repo.JoinTrans(this);
                 BeginTrans(ref inTrans);
                 bool exists = false;
-                if (!repo.hfs(rtId, ref exists))
-                {
-                    ThrowError(repo.ErrInfo);
-                }
-                // The version bump and sk run only when hfs reports that a workflow exists for
+                exists = repo.HasWorkflow(rtId, false);
+                // The version bump and sk run only when HasWorkflow reports that a workflow exists for
                 // rtId.
                 if (exists)
                 {

@@ -2836,14 +2836,14 @@ namespace ES.Data.ESDesigner.ESRepo
                             FldId = int.Parse(Ids[i]);
                             if (f.IdxFlds.ContainsId(FldId))
                             {
-                                f.cfn(FldId);
+                                f.RemoveFldId(FldId);
                                 R = true;
                             }
                         }
 
                         if (R)
                         {
-                            oIndexOper.cft(f, null);
+                            oIndexOper.CreateIdx(f, null);
                         }
                     }
 
@@ -2868,9 +2868,9 @@ namespace ES.Data.ESDesigner.ESRepo
                     {
                         // The same column list is dropped from the table and from its _wi and _bak
                         // copies.
-                        DBHelper.gnb(m_oDba, tName, dbFields);
-                        DBHelper.gnb(m_oDba, tName + "_wi", dbFields);
-                        DBHelper.gnb(m_oDba, tName + "_bak", dbFields);
+                        DBHelper.DropFlds(m_oDba, tName, dbFields);
+                        DBHelper.DropFlds(m_oDba, tName + "_wi", dbFields);
+                        DBHelper.DropFlds(m_oDba, tName + "_bak", dbFields);
                     }
                 }
 
@@ -3236,7 +3236,7 @@ namespace ES.Data.ESDesigner.ESRepo
             oRql.RuleType = Enum_RuleType.eRuleQrySimple;
             // Cond is passed by ref and may come back rewritten. An empty spec means compilation
             // failed, and the query's error is thrown.
-            string spec = oRql.aqm(this.st, Fld.RtId, Fld.RttId, ref Fld.NotNullCond.Cond, "", UserName, BuId);
+            string spec = oRql.GetNotNullConditonSpec_(this.st, Fld.RtId, Fld.RttId, ref Fld.NotNullCond.Cond, "", UserName, BuId);
             if (string.IsNullOrEmpty(spec))
             {
                 this.ThrowError(oRql.ErrInfo);
@@ -3400,7 +3400,7 @@ namespace ES.Data.ESDesigner.ESRepo
                             ESDBFieldRepo oDbFldOper = new ESDBFieldRepo();
                             oDbFldOper.JoinTrans(this);
                             ESDBField dbFld = f.DBField;
-                            oDbFldOper.chb(dbFld, "DataEncrypt,DataDecrypt");
+                            oDbFldOper.UpdateOneField(dbFld, "DataEncrypt,DataDecrypt");
                             
                             this.CommitTrans(ref transStarted);
                         }
@@ -3873,7 +3873,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     }
                     if (Pubfunc.f_itemExists(Flds[i], encFlds, ","))
                     {
-                        oTmpTable.om(Flds[i], value);
+                        oTmpTable.CheckFldLen(Flds[i], value);
                     }
                     insParams.SetText(i, Flds[i], value.ToString());
                 }

@@ -37,7 +37,7 @@ using ESBasic;
                 {
                     foreach (ESDBIndex idx in idxs)
                     {
-                        oIdxRepo.cfu(idx);
+                        oIdxRepo.DropIdx(idx);
                     }
                 }
 
@@ -72,7 +72,7 @@ using ESBasic;
                         {
                             idx.IdxFlds.ItemById(f.BaseFldId).FldName = f.Name;
                         }
-                        oIdxRepo.cft(idx, null);
+                        oIdxRepo.CreateIdx(idx, null);
                     }
                 }
 
@@ -237,7 +237,7 @@ using ESBasic;
                     }
                     foreach (ESDBIndex idx in idxs)
                     {
-                        oIdxRepo.cfu(idx);
+                        oIdxRepo.DropIdx(idx);
                     }
                 }
 
@@ -261,7 +261,7 @@ using ESBasic;
                                 idx.IdxFlds.ItemById(f.BaseFldId).FldName = f.Name;
                             }
                         }
-                        oIdxRepo.cft(idx, null);
+                        oIdxRepo.CreateIdx(idx, null);
                     }
                 }
 
