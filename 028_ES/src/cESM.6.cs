@@ -141,7 +141,7 @@ public partial class cESM : BaseDBOperator
                     }
                 }
 
-                bOTable.SetFldValue(text, value, num, useTagFind: false, null, (Enum_FldValueState)(flag ? 1 : 0));
+                bOTable.SetFldValue(text, value, num, fromDB: false, null, (Enum_FldValueState)(flag ? 1 : 0));
             }
             // Simple tables clear rn, cn and mark on every row.
             bOTable.SetFldValue("rn", null, num);
@@ -259,7 +259,7 @@ public partial class cESM : BaseDBOperator
                         }
                     }
 
-                    bOTable.SetFldValue(text, value, num, useTagFind: false, null, (Enum_FldValueState)(flag2 ? 1 : 0));
+                    bOTable.SetFldValue(text, value, num, fromDB: false, null, (Enum_FldValueState)(flag2 ? 1 : 0));
                 }
             }
             boTableRecsFromWritedDb.MoveNext();

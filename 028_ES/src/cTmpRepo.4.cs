@@ -53,7 +53,7 @@ public partial class cTmpRepo : cBORepo
                 {
                     // For the lock state, rows at state 2 are kept out of the reset. A plain
                     // template update never clears them.
-                    bo4Upd.SetFilter(stateFld, 2, vOperateSign: "<>");
+                    bo4Upd.SetFilter(stateFld, 2, op: "<>");
                 }
                 // Case 0 resets both the state and the in-server marker to 0, so the rule run and
                 // the dependDate pass below start from a clean set.
@@ -94,7 +94,7 @@ public partial class cTmpRepo : cBORepo
                 {
                     bo4Upd.SetFilter("WiId", wiId);
                 }
-                bo4Upd.SetFilter(stateFld, 3, vOperateSign: "<>");
+                bo4Upd.SetFilter(stateFld, 3, op: "<>");
                 // The row filter becomes stateFld <> 3 with value 4 added to the filter. Case 8 in
                 // the SQL condition likewise leaves states 3 and 4 out.
                 bo4Upd.AddValue2Filter(stateFld, "4");
