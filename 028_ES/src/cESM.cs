@@ -269,7 +269,7 @@ public partial class cESM : BaseDBOperator
 
         MbKpiRepository repo = new MbKpiRepository(st);
         repo.JoinTrans(this);
-        repo.fqz(refIds, refDBTableIds, tables);
+        repo.OneClickAddKpiFromMbKpis(refIds, refDBTableIds, tables);
     }
 
     private void GetFieldsFromOldDBTable(ref int refTabId, ref string refFldIds, string oldDBName, string newDBName = "", string setName = "")
@@ -451,7 +451,7 @@ public partial class cESM : BaseDBOperator
                 {
                     // Failures here throw ESProgException directly instead of calling ThrowError.
                     // The exception still escapes to the caller's catch and rollback.
-                    if (!listRepo.dno(eachList, stdRefNames, refDBTableIds, tables))
+                    if (!listRepo.RefreshFilterOnRtf(eachList, stdRefNames, refDBTableIds, tables))
                         throw new ESProgException(listRepo.ErrDescription);
                     Pubfunc.f_appItemToList(stdRefNames, ref retIds, ",");
                 }
@@ -839,7 +839,7 @@ public partial class cESM : BaseDBOperator
 
         ESSmCmdQryRepo repo = new ESSmCmdQryRepo();
         repo.JoinTrans(this);
-        repo.gwy(refIds, refDBTableIds, tables);
+        repo._RefreshSmCmdSpec(refIds, refDBTableIds, tables);
     }
     #endregion
     
