@@ -1921,7 +1921,7 @@ public class ESRtTableRepo : BOSet
 						bfld.RtId = t.RtId;
 						bwfFld = bfld;
 						rtFieldRepo.FromXmlNode1_(node, ref bwfFld, t.Name, doc);
-						if (bwfFld.LinkType != Enum_LinkType.eNoLink)
+						if (bwfFld.LinkType != Enum_LinkType.enolink)
 						{
 							wa.LinkType = bwfFld.LinkType;
 							wa.FldLinks.AddRange(bwfFld.FldLinks);
@@ -2987,14 +2987,14 @@ public class ESRtTableRepo : BOSet
 		Dictionary<ESRtFldLinks, Enum_LinkType> _links = new Dictionary<ESRtFldLinks, Enum_LinkType>();
 		foreach (ESRtField fld in t.Fields)
 		{
-			if (fld.LinkType != Enum_LinkType.eNoLink)
+			if (fld.LinkType != Enum_LinkType.enolink)
 			{
 				_links.Add(fld.FldLinks, fld.LinkType);
 			}
 		}
 		foreach (ESAttchField fld in t.AttchFields)
 		{
-			if (fld.LinkType != Enum_LinkType.eNoLink)
+			if (fld.LinkType != Enum_LinkType.enolink)
 			{
 				_links.Add(fld.FldLinks, fld.LinkType);
 			}
@@ -3342,7 +3342,7 @@ public class ESRtTableRepo : BOSet
                             }
                         }
                     }
-                    if(fld.StdType==CESEnum_StdType.std2dBarcode && fld.FldStdList[0].LinkType != Enum_LinkType.eNoLink)
+                    if(fld.StdType==CESEnum_StdType.std2dBarcode && fld.FldStdList[0].LinkType != Enum_LinkType.enolink)
                     {
                         fotherTs = GetRtTablesOnRt(fld.FldStdList[0].LinkRtId);
                         foreach(ESRtFldStd_BindTo bdTo in fld.FldStdList[0].BindList)

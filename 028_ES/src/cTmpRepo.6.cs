@@ -565,9 +565,9 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll(string rtNames = "", Int32 classId = 0, string rtIds = "", bool selectMainOnly = true)
     {
         ClearValuesAndFilter();
-        // Only table-type objects are templates. Every list method below filters by this type
+        // Only template objects (objRt) are templates. Every list method below filters by this type
         // first.
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         if (!string.IsNullOrEmpty(rtNames))
         {
             MainTable.SetFilterIn("ObjName", rtNames, false, ',');
@@ -657,7 +657,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll_WithWorkflow()
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
 
         BOTable tmpWf = SubTable("ES_WorkFlow");
         // The join to ES_WorkFlow with a non-empty RtId keeps only templates that have a workflow.
@@ -693,7 +693,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll_HasData(int userId)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = SubTable("ES_v_TmpUserData");
         acl.SetFilter("UserId", userId, "=");
 
@@ -715,7 +715,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll(int userId,int agentId=0, bool canFill = false, bool canDownLoad = false, bool initData = false)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
 
         BOTable acl = null;
         bool selMainOnly = true;
@@ -792,7 +792,7 @@ public partial class cTmpRepo : cBORepo
         bool U = false, bool D = false, string rtId="")
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = null;
         acl = SubTable("ES_v_TmpAclUser");
         acl.SetFilter("UserId", userId, "=");
@@ -835,7 +835,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAllForDesigner(int userId, bool dgn = false, bool qry = false, bool rewrite = false, bool map = false, bool simple = false, bool withWorkflow = false)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = SubTable("ES_DesignAcl");
         acl.SetFilter("UserId", userId, "=");
         if (dgn)
@@ -886,7 +886,7 @@ public partial class cTmpRepo : cBORepo
         BOTable tableUm = SubTable("ES_v_UserMenu");
         tableUm.SetFilter("UserId", userId, "=");
         tableUm.SetFilterIn("ItmType", "TR,TRWC,TRW", false, ',');
-        tableUm.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        tableUm.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
 
         if (!GetList(false,false,"",true, "ObjId,ObjName,RtId,ObjNo,FullName,Path,ClassId"))
         {
@@ -912,7 +912,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll_Cax(Int32 userId, int caxDocType)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = null;
         acl = SubTable("ES_v_TmpAclUser");
         acl.SetFilter("UserId", userId, "=");
