@@ -968,7 +968,7 @@ using CLDBCommon;
 
                 if (this.m_oConnState.loginInfo.appNo == 2 && this.m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
-                    rep2.delDoc(kh);
+                    rep2.MoveTmpPics(kh);
                 }
                 rep.setNotReadPass(ki, rcId);
 

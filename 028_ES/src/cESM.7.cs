@@ -123,7 +123,7 @@ public partial class cESM : BaseDBOperator
         {
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(localDba);
-            bool tmpFlag = tmpRepo.bee(rtId);
+            bool tmpFlag = tmpRepo.NeedMakeThumbnail(rtId);
             zj.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
         }
 

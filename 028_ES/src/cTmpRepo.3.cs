@@ -407,8 +407,8 @@ public partial class cTmpRepo:cBORepo
 
         if(withPic)
         {
-            // With withPic set, bdu(rtId) is called before the style text is returned.
-            this.bdu(rtId);
+            // With withPic set, MoveTmpPics(rtId) is called before the style text is returned.
+            this.MoveTmpPics(rtId);
         }
 
         return tbExlTmp.GetFldSource("Css", 0);
@@ -461,10 +461,10 @@ public partial class cTmpRepo:cBORepo
             string tbNames = "ES_Tmp,ES_TmpProp";
 
             //注意要将related_name定义好
-            this.bdq(ref x, ref relas1);
+            this.ParseRuleExp(ref x, ref relas1);
             if (withAcl)
             {
-                this.bdj(ref x, ref relas2);
+                this.PrepareAclRelations(ref x, ref relas2);
                 tbNames += ",ES_Acl,ES_AclDept";
             }
 
@@ -579,19 +579,19 @@ public partial class cTmpRepo:cBORepo
             dataRefMgr.SetDataRef(Enum_DataRef_RefType.eRefInSummary, x.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, "");
 
             //数据锁定
-            if(x.LockExpSpec != x.bci)
+            if(x.LockExpSpec != x.lockExpSpec)
             {
                 this.bdi(x.RtId, x.LockExpSpec, x.LockExpDependDate, 0);
             }
 
             //删除约束
-            if (x.LockDeleteExpSpec != x.bcm)
+            if (x.LockDeleteExpSpec != x.lockDeleteExpSpec)
             {
                 this.bdi(x.RtId, x.LockDeleteExpSpec, x.LockDeleteExpDependDate, 1);
             }
 
             //数据隐藏
-            if (x.HidExpSpec != x.bck)
+            if (x.HidExpSpec != x.hidExpSpec)
             {
                 this.bdi(x.RtId, x.HidExpSpec, x.HidExpDependDate, 2);
             }

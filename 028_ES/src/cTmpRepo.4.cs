@@ -359,7 +359,7 @@ public partial class cTmpRepo : cBORepo
                     SetErr(boTmpWaterMarking.ErrInfo);
                     return null;
                 }
-                bcw(ref cTmp.Prop.ESWaterMarking);
+                LoadWaterMarking(ref cTmp.Prop.ESWaterMarking);
                 if (cTmp.Prop.WaterMarkingUseType == CESEnum_WaterMarkingUseType.custom)
                 {
                     bdp(cTmp.RtId, ref cTmp.Prop.ESWaterMarking);
@@ -412,7 +412,7 @@ public partial class cTmpRepo : cBORepo
         cTmp.ObjId = subTable.GetFldValue<int>("ObjId");
         cTmp.RtId = rtId;
         cTmp.RtId_0 = rtId;
-        bcu(ref cTmp);
+        Load_ES_Tmp(ref cTmp);
         GetProp_Local(localDbKey, ref cTmp);
         return cTmp;
     }
@@ -432,7 +432,7 @@ public partial class cTmpRepo : cBORepo
             SetErr(string.Format("The properties of template '{0}' does not exist.", x.RtId), CESEnum_ErrType.Customed, "");
             return false;
         }
-        bcv(ref x);
+        Load_ES_TmpProp(ref x);
         return true;
     }
     /// <summary>

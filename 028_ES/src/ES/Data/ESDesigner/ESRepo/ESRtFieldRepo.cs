@@ -2050,7 +2050,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     fl.LinkRtName = Pubfunc.getNodeAttr(e, "LinkRtName", "");
                     // The template name is resolved to an id. An unresolved name downgrades the
                     // whole field to enolink, but the remaining links are still read.
-                    fl.LinkRtId = tmpRepo.beg(fl.LinkRtName);
+                    fl.LinkRtId = tmpRepo.GetRtIdByName(fl.LinkRtName);
                     if (string.IsNullOrEmpty(fl.LinkRtId))
                     {
                         x.LinkType = Enum_LinkType.enolink;
@@ -2491,7 +2491,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 {
                     cTmpRepo oXfnRepo = new cTmpRepo();
                     oXfnRepo.Connect(this.m_oDba);
-                    oCurFld.LinkRtId = oXfnRepo.beg(oCurFld.LinkRtName);
+                    oCurFld.LinkRtId = oXfnRepo.GetRtIdByName(oCurFld.LinkRtName);
                 }
 
                 if (isOldStdStru)

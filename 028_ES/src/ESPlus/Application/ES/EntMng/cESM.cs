@@ -416,14 +416,14 @@ using ESBasic;
             ClearErr();
             cTmpRepo oRepo = new cTmpRepo();
             oRepo.Connect(m_oDba);
-            if (!oRepo.bde(rtId, shXml))
+            if (!oRepo.SaveSheets(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
                 return false;
             }
 
             oRepo.Connect(localDba);
-            if (!oRepo.bde(rtId, shXml))
+            if (!oRepo.SaveSheets(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
                 return false;
@@ -524,7 +524,7 @@ using ESBasic;
 
                 if (m_oConnState.loginInfo.appNo == 2 && m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
-                    oTmpRepo.bdu(rtId);
+                    oTmpRepo.MoveTmpPics(rtId);
                 }
 
                 BeginTrans(ref bTrans);
