@@ -569,7 +569,7 @@ public partial class cTmpRepo:cBORepo
             }
 
             //索引
-            System.Text.RegularExpressions.MatchCollection match = bcs.Matches(x.IndexSpec);
+            System.Text.RegularExpressions.MatchCollection match = fixShtAndColRegex.Matches(x.IndexSpec);
             rela = new ESType_RuleRelation();
             for (int i=0; i<match.Count; i++)
             {
