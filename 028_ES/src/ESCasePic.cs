@@ -271,6 +271,47 @@ public class ESCasePic : BOSet
         return r;
     }
 
+    /// <summary>The template's cases that have pictures or links, as a comma list.</summary>
+    public string cbh(string rtId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RtId", rtId);
+        ps.SetText(1, "RtId1", rtId);
+        IESRecordset rs = m_oDba.ExecQuery("select RcId from ES_CasePic where RtId=? union select RcId from ES_CaseLink where RtId=?", ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        string rcIds = "";
+        using (rs)
+        {
+            while (!rs.eof) { Pubfunc.f_appItemToList(rs.get_fieldsText(0), ref rcIds); rs.MoveNext(); }
+        }
+        return rcIds;
+    }
+
+    /// <summary>Writes the numbered picture or link file into the work folder; path gets the file (empty when there is none).</summary>
+    public bool cbj(CESEnum_PicOrLink type, string no, ref string path)
+    {
+        ClearErr();
+        try
+        {
+            string dir = DBHelper.GetKKWkDir(this.m_oConnState, "");
+            Dictionary<string, string> files = type == CESEnum_PicOrLink.eLink ? GetLinksToLocal(no, dir) : GetPicsToLocal(no, dir);
+            path = files.ContainsKey(no) ? files[no] : "";
+            return true;
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+    }
+
+    /// <summary>Writes the file of the link numbered no into the work folder of kk; path gets the file.</summary>
+    public void cbd(string kk, string rcId, string no, ref string path, bool fromNo)
+    {
+        Dictionary<string, string> files = GetLinksToLocal(no, DBHelper.GetKKWkDir(this.m_oConnState, kk));
+        path = files.ContainsKey(no) ? files[no] : "";
+    }
+
     /// <summary>Replaces the file of a case's picture (pic) or link with filePath.</summary>
     public void UpdateFile(string rcId, string no, int saveInto, bool pic, string filePath)
     {

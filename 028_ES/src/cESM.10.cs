@@ -308,7 +308,7 @@ public partial class cESM : BaseDBOperator {
 	}
 
 	/// <summary>
-	/// cak and cai bracket both passes, and cai runs even when a pass fails or throws.
+	/// cak and EndBatch bracket both passes, and EndBatch runs even when a pass fails or throws.
 	/// </summary>
 	public bool SavePicOrLinkToDB(string rtId, string rcId) {
 		this.zj.cak();
