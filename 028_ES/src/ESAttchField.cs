@@ -98,7 +98,7 @@ public class ESAttchField : BOItem
                 elmtFl.SetAttribute("LinkIgnoreFill", fl.LinkIgnoreFill ? "1" : "0");
                 elmtFl.SetAttribute("opCond", fl.OpCond);
                 elmtFl.SetAttribute("CheckAuth", fl.CheckAuth ? "1" : "0");
-                elmtFl.SetAttribute("LinkPara", fl.clp);
+                elmtFl.SetAttribute("LinkPara", fl.LinkPara);
 
                 elmtFl.SetAttribute("CloseOriCase", fl.CloseOriCase ? "1" : "0");
                 elmtFl.SetAttribute("SaveOriCase", fl.SaveOriCase ? "1" : "0");

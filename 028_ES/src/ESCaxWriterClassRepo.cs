@@ -306,7 +306,7 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
             for (int i = 0; i < lst.Count; i++)
             {
                 // Row i of the table holds lst[i]; hkl identifies the stored row to update.
-                MainTable.SetFldValue("ClassId", lst[i].ClassId, lst[i].hkl, i);
+                MainTable.SetFldValue("ClassId", lst[i].ClassId, lst[i].ClassId_0, i);
                 MainTable.SetFldValue("OrdNum", lst[i].OrdNum, i);
             }
             MainTable.Update2DB(-1, "ClassId", "OrdNum");

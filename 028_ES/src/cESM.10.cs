@@ -241,9 +241,9 @@ public partial class cESM : BaseDBOperator {
 			this.ClearErr();
 			ESDataRef oCz = new ESDataRef();
 			if (getNoRef) {
-				return oCz.cfc(m_oDba);
+				return oCz.getRefInfo2_ViewNotRef(m_oDba);
 			}
-			return oCz.cfb(m_oDba);
+			return oCz.getRefInfo2_(m_oDba);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.getRefInfo2_: " + e.Message, CESEnum_ErrType.Customed, "");
 			return null;

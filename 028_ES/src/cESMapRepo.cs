@@ -279,10 +279,10 @@ public class cESMapRepo : cBORepo
         BOTable lineTable = SubTable("ES_MapLine");
 
         mapLine.MapId = lineTable.GetFldValue<int>("mapId", pos);
-        mapLine.OrgMapId = mapLine.MapId;
+        mapLine.orgMapId = mapLine.MapId;
         // Field names are read here with different letter case than they were registered in Init_.
         mapLine.LineKey = lineTable.GetFldValue<string>("LineKey", pos);
-        mapLine.hkmLineKey = mapLine.LineKey;
+        mapLine.orgLineKey = mapLine.LineKey;
         mapLine.StartNodeId = lineTable.GetFldValue<int>("StartNodeId", pos);
         mapLine.EndNodeId = lineTable.GetFldValue<int>("EndNodeId", pos);
         mapLine.Style = lineTable.GetFldValue<int>("style", pos);

@@ -193,7 +193,7 @@ namespace CoagentV3
         {
             // Both collections are cleared first so that reloading the same object does not add
             // every column twice. Both are keyed by name and by id.
-            x.Fields.Clear(); x.hkn.Clear(); ;
+            x.Fields.Clear(); x.OrgFields.Clear(); ;
             ESDBField o; //主表记录临时对象
             //字段
             BOTable t = SubTable("ES_DataField");
@@ -230,7 +230,7 @@ namespace CoagentV3
                     o.DataDecrypt = (t.GetFldValue<int>("DataDecrypt", i) == 1);
                     o.DataDecrypt_0 = o.DataDecrypt;
                     o.DataFormat = t.GetFldValue<string>("DataFormat", i);
-                    x.Fields.Add(o.Name, o, o.Id); x.hkn.Add(o.Name, o, o.Id);
+                    x.Fields.Add(o.Name, o, o.Id); x.OrgFields.Add(o.Name, o, o.Id);
                 }
             }
         }
