@@ -784,7 +784,7 @@ public class ESQryRepo : cBORepo
                 }
                 else
                 {
-                    qryFld.OpCondSpecLinkRt = qryFld.FldLinks.ckw(st, qryFld, ref ruleRela);
+                    qryFld.OpCondSpecLinkRt = qryFld.FldLinks.GetLinkRtSpec(st, qryFld, ref ruleRela);
                     // Each linked field's references are registered under its FldId. A failure
                     // returns before the query rows are written.
                     if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink,
@@ -815,7 +815,7 @@ public class ESQryRepo : cBORepo
                     }
                     else
                     {
-                        qryFld.OpCondSpecLinkRt = qryFld.FldLinks.ckw(st, qryFld, ref ruleRela);
+                        qryFld.OpCondSpecLinkRt = qryFld.FldLinks.GetLinkRtSpec(st, qryFld, ref ruleRela);
                         if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink,
                             qryFld.FldId.ToString(),
                             ruleRela.RelaRtts,

@@ -692,7 +692,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     }
                     // The links of the current field are compiled into one expression. References
                     // are then replaced under this RtfId.
-                    opCondSpec = fldLinks.clq(this.m_oConnState, curRtId, curRtfId, ref relaTables, RtId, UserName);
+                    opCondSpec = fldLinks.GetOpCondSpec(this.m_oConnState, curRtId, curRtfId, ref relaTables, RtId, UserName);
                     if (!oExp.SetDataRef(Enum_DataRef_RefType.eRefInOpCond, curRtfId.ToString(), relaTables.RelaRtts, relaTables.RelaRtfs, relaTables.RelaDataTables, relaTables.RelaDataFields, ""))
                     {
                         this.ThrowError(oExp.ErrInfo);
@@ -1731,7 +1731,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 // Links are compiled into OpCondSpecLinkRt, and references are registered under
                 // eRefInOpCondRtLink. Template links also register eRefInRtLink references for the
                 // field and table on the left side of each LinkPara.
-                x.OpCondSpecLinkRt = x.FldLinks.clq(this.m_oConnState, x.RtId, x.Id, ref relation, "", "");
+                x.OpCondSpecLinkRt = x.FldLinks.GetOpCondSpec(this.m_oConnState, x.RtId, x.Id, ref relation, "", "");
 
                 if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), relation.RelaRtts, relation.RelaRtfs, relation.RelaDataTables, relation.RelaDataFields, ""))
                 {
