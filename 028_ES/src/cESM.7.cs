@@ -302,7 +302,7 @@ public partial class cESM : BaseDBOperator
                 IDBAccessor dba = DBHelper.CreateDba(st, "");
                 ESRtFieldRepo fldRepo = new ESRtFieldRepo();
                 fldRepo.Connect(dba);
-                fldRepo.cpg(tmpTable, tab.Fields, Enum_DataEncrypt_TriggerType.ByCaseSave, true, tab.Style == CESEnum_TabStyle.cross, dataKey);
+                fldRepo.EncryptFields(tmpTable, tab.Fields, Enum_DataEncrypt_TriggerType.ByCaseSave, true, tab.Style == CESEnum_TabStyle.cross, dataKey);
                 if (!dba.CommitTrans())
                 {
                     dba.RollbackTrans(); ThrowError(dba.errDescription);

@@ -555,7 +555,7 @@ public partial class cESM : BaseDBOperator
 
         ESRtFieldRepo repo = new ESRtFieldRepo();
         repo.JoinTrans(this);
-        repo.coj(refIds, refDBTableIds, tables);
+        repo.UpdateLinkOpSpecs(refIds, refDBTableIds, tables);
         return refIds;
     }
 
@@ -597,7 +597,7 @@ public partial class cESM : BaseDBOperator
 
         ESRtFieldRepo repo = new ESRtFieldRepo();
         repo.JoinTrans(this);
-        repo.cpf(refTabId, retIds, refDBTableIds, tables);
+        repo.UpdateNotNullConds(refTabId, retIds, refDBTableIds, tables);
     }
 
     private string CommitRtOpCondExpr(string refDBTableIds, string tables, int refTabId, string include)
@@ -611,7 +611,7 @@ public partial class cESM : BaseDBOperator
 
         ESRtFieldRepo repo = new ESRtFieldRepo();
         repo.JoinTrans(this);
-        repo.cok(refIds, refDBTableIds, tables);
+        repo.UpdateTreeFilters(refIds, refDBTableIds, tables);
         return refIds;
     }
 
