@@ -780,7 +780,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             if (string.IsNullOrEmpty(resFld.DataFormat) && !string.IsNullOrEmpty(attchFld.DataFormat))
             {
                 resFld.DataFormat = attchFld.DataFormat;
-                rtFldRepo.UpdateFld(resFld, "DataFormat");
+                rtFldRepo.UpdateFields(resFld, "DataFormat");
             }
             if (resFld.LinkType == Enum_LinkType.enolink && attchFld.LinkType != Enum_LinkType.enolink)
             {

@@ -919,7 +919,7 @@ public class ESRtTableRepo : BOSet
 							fld.OrdType = CESEnum_OrdType.eOrderByNone;
 							fld.GrpNo = 0;
 							fld.GrpSortFlds = "";
-							rtFieldRepo.UpdateOrdGrp(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
+							rtFieldRepo.UpdateFields(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
 						}
 					}
 					if (!rtFieldRepo.Save(ref fld,baseNoChg,x.Created))
@@ -994,7 +994,7 @@ public class ESRtTableRepo : BOSet
 							fld.OrdType = CESEnum_OrdType.eOrderByNone;
 							fld.GrpNo = 0;
 							fld.GrpSortFlds = "";
-							rtFieldRepo.UpdateOrdGrp(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
+							rtFieldRepo.UpdateFields(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
 						}
 					}
 					if (!rtFieldRepo.Save(ref fld, baseNoChg, x.Created))
@@ -1392,7 +1392,7 @@ public class ESRtTableRepo : BOSet
 				}
 			}
 			BeginTrans(ref inTrans);
-			rtFieldRepo.UpdateOrdGrp(t.Fields, "OrdNo,OrdType");
+			rtFieldRepo.UpdateFields(t.Fields, "OrdNo,OrdType");
 			MainTable.ClearValuesAndFilter();
 			MainTable.SetFilter("RttId", t.Id);
 			MainTable.SetFldValue("RttId", t.Id, t.Id, 0, null, Enum_FldValueState.normal, true, false);
@@ -1449,7 +1449,7 @@ public class ESRtTableRepo : BOSet
 			MainTable.SetFldValue("RttId", t.Id, t.Id, 0, null, Enum_FldValueState.normal, true, false);
 			MainTable.SetFldValue("HasGrp", hasGrp ? 1 : 0);
 			MainTable.Update2DB(-1, "", "HasGrp");
-			rtFieldRepo.UpdateOrdGrp(t.Fields, "GrpNo,GrpOrdType,GrpSortFlds");
+			rtFieldRepo.UpdateFields(t.Fields, "GrpNo,GrpOrdType,GrpSortFlds");
 			// refresh related table
 			UpdateHasGrpInTmpTable_(t.RtId);
 			return CommitTrans(ref inTrans);
@@ -1882,7 +1882,7 @@ public class ESRtTableRepo : BOSet
 					fld = t.Fields.Item(fldName);
 					if (fld != null)
 					{
-						rtFieldRepo.FromXmlNode_(node, ref fld, t.Name, doc, folder, ref fldErr,replaceDtName);
+						rtFieldRepo.ImportFromXml(node, ref fld, t.Name, doc, folder, ref fldErr,replaceDtName);
 						if (!string.IsNullOrEmpty(fld.NotNullCond.Cond))
 						{
 							Pubfunc.f_appItemToList(fld.Id.ToString(),ref picCondIds);
@@ -1920,7 +1920,7 @@ public class ESRtTableRepo : BOSet
 						bfld = new ESRtField();
 						bfld.RtId = t.RtId;
 						bwfFld = bfld;
-						rtFieldRepo.FromXmlNode1_(node, ref bwfFld, t.Name, doc);
+						rtFieldRepo.ReadLinksFromXml(node, ref bwfFld, t.Name, doc);
 						if (bwfFld.LinkType != Enum_LinkType.enolink)
 						{
 							wa.LinkType = bwfFld.LinkType;
@@ -3822,7 +3822,7 @@ public class ESRtTableRepo : BOSet
 		try
 		{
 			BeginTrans(ref inTrans);
-			rtFieldRepo.UpdateAllRcData(t.Name, t.Fields, Enum_DataEncrypt_TriggerType.ByEncryptChange);
+			rtFieldRepo.EncryptFields(t.Name, t.Fields, Enum_DataEncrypt_TriggerType.ByEncryptChange);
 			done = CommitTrans(ref inTrans);
 			return done;
 		}

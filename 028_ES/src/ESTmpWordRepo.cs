@@ -1140,7 +1140,7 @@ public class ESTmpWordRepo : cBORepo
 
             ESRtTableRepo trepo = new ESRtTableRepo();
             trepo.JoinTrans(this.m_oDba);
-            if (!trepo.deleteTmpAc(x.RtId))
+            if (!trepo.DeleteAll_(x.RtId))
                 ThrowError(trepo.ErrInfo);
 
             ClearFilter();

@@ -970,7 +970,7 @@ public partial class cTmpRepo : cBORepo
             // This repository joins the raw connection rather than the repository transaction
             // wrapper, unlike the others.
             eSRtTableRepo.JoinTrans(m_oDba);
-            if (!eSRtTableRepo.ctf(rtId))
+            if (!eSRtTableRepo.DeleteAll_(rtId))
             {
                 ThrowError(eSRtTableRepo.ErrInfo);
             }

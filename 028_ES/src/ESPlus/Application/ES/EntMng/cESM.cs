@@ -382,7 +382,7 @@ using ESBasic;
                 ESRtTableRepo oTabRepo = new ESRtTableRepo();
                 oTabRepo.JoinTrans(m_oDba);
 
-                if (!oTabRepo.cth(ref echoMsg, dtSheet, fldRng, rtId))
+                if (!oTabRepo.RefreshDtRng_(ref echoMsg, dtSheet, fldRng, rtId))
                 {
                     ThrowError(oTabRepo.ErrInfo);
                 }
