@@ -1848,7 +1848,7 @@ public class ESRtTableRepo : BOSet
 	}
 	internal void CopyToRcId_(ESRtTable t, string fromRcId, string toRcId, CLDBCommon.IDBAccessor dba)
 	{
-		string flds = t.GetFldList4InsertOrSelect(true);
+		string flds = t.GetSqlInsertFldNames(true);
 		string SQL = "";
 		CLDBCommon.cESParams parameters = new CLDBCommon.cESParams();
 		SQL = "insert into {0}({1},ExcelServerRtId,ExcelServerRcId,ExcelServerWiId,ExcelServerRn,ExcelServerCn) select {1},ExcelServerRtId,?,ExcelServerWiId,ExcelServerRn,ExcelServerCn from {0} where ExcelServerRcId=?";
@@ -2418,7 +2418,7 @@ public class ESRtTableRepo : BOSet
 	{
 		// create the temp table
 		BOTable tb = new BOTable();
-		tb = t.makeRttSql_(0);
+		tb = t.GetBOTableForCross(0);
 		tb.Connect(dba);
 		if (!tb.Create(true, -1))
 		{
@@ -2435,7 +2435,7 @@ public class ESRtTableRepo : BOSet
 		SQL = string.Format(stuffIdxSql, tb.TableName, "kk,rn,mark,cn");
 		dba.ExecSql(ref SQL, parameters);
 
-		BOTable rb = t.makeRttSql_(1);
+		BOTable rb = t.GetBOTableForCross(1);
 		rb.Connect(dba);
 		if (!rb.Create(true, -1))
 		{
@@ -2444,7 +2444,7 @@ public class ESRtTableRepo : BOSet
 		SQL = string.Format(stuffIdxSql, rb.TableName, "kk,rn,mark,rn0");
 		dba.ExecSql(ref SQL, parameters);
 
-		BOTable cb = t.makeRttSql_(2);
+		BOTable cb = t.GetBOTableForCross(2);
 		cb.Connect(dba);
 		if (!cb.Create(true, -1))
 		{
@@ -2521,7 +2521,7 @@ public class ESRtTableRepo : BOSet
 			string sessionId = "S" + st.loginInfo.sesId;
 			// create the temp table
 			BOTable tb = new BOTable();
-			tb = x.MakeSessionTable_(0, sessionId);
+			tb = x.GetBOTableForCross(0, sessionId);
 			tb.JoinTrans(m_oDba);
 			if (!tb.Create(true, -1))
 			{
@@ -2534,7 +2534,7 @@ public class ESRtTableRepo : BOSet
 			m_oDba.ExecSql(ref SQL);
 
 			BOTable rb = new BOTable();
-			rb = x.MakeSessionTable_(1,sessionId);
+			rb = x.GetBOTableForCross(1,sessionId);
 			rb.JoinTrans(m_oDba);
 			if (!rb.Create(true, -1))
 			{
@@ -2544,7 +2544,7 @@ public class ESRtTableRepo : BOSet
 			m_oDba.ExecSql(ref SQL);
 
 			BOTable cb = new BOTable();
-			cb = x.MakeSessionTable_(2,sessionId);
+			cb = x.GetBOTableForCross(2,sessionId);
 			cb.JoinTrans(m_oDba);
 			if (!cb.Create(true, -1))
 			{
@@ -2677,7 +2677,7 @@ public class ESRtTableRepo : BOSet
 			string sessionId = "S" + st.loginInfo.sesId;
 			// create the temp table
 			BOTable tb = new BOTable();
-			tb = x.makeSqlDetail(sessionId);
+			tb = x.GetEpRunTable(sessionId);
 			tb.JoinTrans(m_oDba);
 			if (!tb.Create(true, -1))
 			{
@@ -2812,7 +2812,7 @@ public class ESRtTableRepo : BOSet
         {
             dba0 = DBHelper.CreateDba2Local(m_sLocalDbKey);
         }
-        BOTable tab = tabParent.makeRttSql_();
+        BOTable tab = tabParent.GetBOTable();
         tab.Connect(dba0);
 		tab.SetFilter("kk", rcId, "=");
 		string fldList = "F" + rtfIds.Replace(",",",F");
@@ -3488,7 +3488,7 @@ public class ESRtTableRepo : BOSet
 		try
 		{
 			BeginTrans(ref inTrans);
-			BOTable repCaseTb = rtt.MakeCaseTable(m_oDba.DBMSType, "", true);
+			BOTable repCaseTb = rtt.GetExcuBOTable(m_oDba.DBMSType, "", true);
 			repCaseTb.JoinTrans(this);
 			repCaseTb.SetFilter("ExcelServerRcId", rcId,"=");
 			bool rowAlreadyExists = false;
@@ -3717,11 +3717,11 @@ public class ESRtTableRepo : BOSet
                 {
                     batchStart = 0;
                     fldList = "";
-                    tabUpdate = t.MakeCaseTable(m_oDba.DBMSType, "",true);
+                    tabUpdate = t.GetExcuBOTable(m_oDba.DBMSType, "",true);
                     tabUpdate.JoinTrans(this);
                     if (hasWf)
                     {
-                        wiTab = t.MakeCaseTable(m_oDba.DBMSType, "_wi", true);
+                        wiTab = t.GetExcuBOTable(m_oDba.DBMSType, "_wi", true);
                         wiTab.JoinTrans(this);
                     }
                     foreach (ESRtField f in t.Fields)

@@ -185,7 +185,7 @@ public partial class cESM : BaseDBOperator
                         // rn is the zero-based row index in rcTable; the stored rn value starts at
                         // 1.
                         int rn = 0;
-                        BOTable rcTable = rtt.CreateBOWithStruct();
+                        BOTable rcTable = rtt.GetBOTable();
                         rcTable.Connect(this.localDba);
                         foreach (DataRow dr in dt.Rows)
                         {
@@ -257,7 +257,7 @@ public partial class cESM : BaseDBOperator
                     else if(rtt.Style == CESEnum_TabStyle.simple)
                     {
                         //简单格式为空的时候，也插入空记录
-                        BOTable rcTable = rtt.CreateBOWithStruct();
+                        BOTable rcTable = rtt.GetBOTable();
                         rcTable.Connect(this.localDba);
                         rcTable.SetFldValue("kk", kk, 0);
                         rcTable.SetFldValue("rn", 1, 0);
@@ -822,7 +822,7 @@ public partial class cESM : BaseDBOperator
     }
     private bool IfHasData(ESRtTable rtt, string fld, string tableSuffix)
     {
-        BOTable t = rtt.CreateBOWithStruct(this.m_oDba.DBMSType, tableSuffix, true);
+        BOTable t = rtt.GetExcuBOTable(this.m_oDba.DBMSType, tableSuffix, true);
         t.JoinTrans(this);
         t.SetFilter(SqlHelper.SysFldName(CESEnum_SysFld.sysRtId),rtt.RtId);
         // Picture values are found by a leading "P".
@@ -860,7 +860,7 @@ public partial class cESM : BaseDBOperator
     }
     private bool ChangePic2Link1(ESRtTable rtt, string fld, Action<int> callback, string tableSuffix, Dictionary<string, string> verDict, Func<int, string,int> wrapper)
     {
-        BOTable t = rtt.CreateBOWithStruct(this.m_oDba.DBMSType, tableSuffix, true);
+        BOTable t = rtt.GetExcuBOTable(this.m_oDba.DBMSType, tableSuffix, true);
         t.JoinTrans(this);
         t.SetFilter(SqlHelper.SysFldName(CESEnum_SysFld.sysRtId), rtt.RtId);
         t.SetFilter(fld, "P%", "like");

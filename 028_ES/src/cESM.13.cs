@@ -254,7 +254,7 @@ public partial class cESM: BaseDBOperator
         if (rttId > 0)
         {
             ESRtTable srt = rts.ItemById(rttId);
-            BOTable table = srt.GetTable();
+            BOTable table = srt.GetBOTable();
             table.JoinTrans(this.localDba);
             table.SetFilter("kk", kk);
             //刷新重复的老记录
