@@ -807,9 +807,9 @@ using CLDBCommon;
                 result.saveRetData =wi.SaveRetData;
                 result.taskReadOnly = wi.IfReadOnly;
                 //末提交后，先打开，再点保存
-                ked2 = wi.State == CESEnum_wiState.wiState_Com || (wi.State == CESEnum_wiState.wiState_Doing && wi.State1 == CESEnum_wiState1.wiState_Save)
-                    || (wi.State == CESEnum_wiState.wiState_Doing && wi.State1 == CESEnum_wiState1.wiState_Back && wi.First>0)
-                    || (wi.State == CESEnum_wiState.wiState_Doing && wi.State1 == CESEnum_wiState1.wiState_Normal && wi.First ==1);
+                ked2 = wi.State == CESEnum_wiState.wiState_Com || (wi.State == CESEnum_wiState.wiState_Open && wi.State1 == CESEnum_wiState1.wiState_Save)
+                    || (wi.State == CESEnum_wiState.wiState_Open && wi.State1 == CESEnum_wiState1.wiState_Back && wi.First>0)
+                    || (wi.State == CESEnum_wiState.wiState_Open && wi.State1 == CESEnum_wiState1.wiState_Normal && wi.First ==1);
                 // States that may carry temp-saved data are: completed; in progress after a save;
                 // in progress after a send-back with First > 0; in progress and normal with First
                 // == 1. This guess is then checked against the _wi tables of created simple

@@ -638,7 +638,7 @@ public partial class cESM : BaseDBOperator
 
             if (!isNewCase && wftId == 0)
             {
-                adf(rtId, rcId, 0, true, null, true);
+                CreateCalFld(rtId, rcId, 0, true, null, true);
                 if (userId == 0)
                 {
                     userId = yj.UserId;
@@ -717,7 +717,7 @@ public partial class cESM : BaseDBOperator
                     }
                     return false;
                 }
-                if (!CommitDataWriterWorkItems(ref wiIds, sendIMA: false, isMOfflineSave: false, dbAgent))
+                if (!CommitDataWriterWorkItems(ref wiIds, false, false, dbAgent))
                 {
                     return false;
                 }
@@ -836,7 +836,7 @@ public partial class cESM : BaseDBOperator
             {
                 return false;
             }
-            if (!CommitDataWriterWorkItems(ref wiIds, sendIMA: false, isMOfflineSave: false))
+            if (!CommitDataWriterWorkItems(ref wiIds, false, false))
             {
                 return false;
             }
