@@ -667,7 +667,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
         {
             BeginTrans(ref fromOut);
             ESType_RuleRelation rrela = new ESType_RuleRelation();
-            x.OpCondSpecLinkRt = x.FldLinks.FormatTRtLinkInfo(m_oConnState, x.RtId, x.Id, ref rrela);
+            x.OpCondSpecLinkRt = x.FldLinks.GetOpCondSpec(m_oConnState, x.RtId, x.Id, ref rrela);
             RefsMgr.JoinTrans(m_oDba);
             if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), rrela.RelaRtts, rrela.RelaRtfs, rrela.RelaDataTables, rrela.RelaDataFields))
             {

@@ -704,7 +704,7 @@ public class ESQryRepo : cBORepo
     {
         try
         {
-            autoTaskRepo.blh(qry.TaskId);
+            autoTaskRepo._RemoveQueue(qry.TaskId);
             DateTime last = autoTaskRepo.GetLastPTime(qry.TaskId);
             // The next run is computed from the last run. If that time has already passed, it is
             // taken from now, so no run is queued in the past. Errors are only recorded.

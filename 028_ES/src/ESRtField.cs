@@ -783,9 +783,9 @@ public class ESRtField : BOItem
             fStd.SetAttribute("Float", std.FldSign.Float ? "1" : "0");
             fStd.SetAttribute("Style", std.FldSign.Style);
 
-            if (!string.IsNullOrEmpty(std.m_FldStdBarcodeSettings))
+            if (!string.IsNullOrEmpty(std.StdDesc))
             {
-                doc.LoadXml(std.m_FldStdBarcodeSettings);
+                doc.LoadXml(std.StdDesc);
                 fStd.AppendChild(doc.DocumentElement);
             }
             #endregion
@@ -814,7 +814,7 @@ public class ESRtField : BOItem
                     idPart.SetAttribute("partId", to.PartId.ToString());
                     // Description and field name are joined with a dot. For example, BindDesc "A"
                     // and BindRtfName "B" give "A.B".
-                    idPart.SetAttribute("bindRtfName", to.BindDesc +"."+ to.BindRtfName);
+                    idPart.SetAttribute("bindRtfName", to.BindDtName +"."+ to.BindRtfName);
 
                     // linkRtfName is added only for 2D-barcode standards whose first standard has
                     // a link type other than unknown.

@@ -568,7 +568,7 @@ public class cACMgr: BaseDBOperator
         }
         ESUserRepo userRepo = new ESUserRepo();
         userRepo.Connect(this.m_oDba);
-        ESUsers users = userRepo.efd(fromUserId.ToString() + "," + toUserId.ToString());
+        ESUsers users = userRepo.GetUserInfos(fromUserId.ToString() + "," + toUserId.ToString());
         if (users == null) {
             SetErr(userRepo.ErrInfo);
             return false;

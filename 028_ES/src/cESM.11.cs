@@ -24,7 +24,7 @@ public partial class cESM : BaseDBOperator
         ClearErr();
         ESUserRepo repo = new ESUserRepo();
         repo.Connect(m_oDba);
-        ESUsers users = repo.efd(fromUserId + "," + toUserId);
+        ESUsers users = repo.GetUserInfos(fromUserId + "," + toUserId);
         // Both users must resolve, otherwise nothing is written and no error text is set.
         if (users.Count < 2)
         {

@@ -59,7 +59,7 @@ public partial class cESM : BaseDBOperator
         }
         ESWebApiRepo eswar = new ESWebApiRepo();
         eswar.Connect(this.st, "", "");
-        eswar.dfa(esWa, localDba);
+        eswar.gc_Rebuildata(esWa, localDba);
 
         //根据不同的查询填报方式，生成获取时需要的kk值
         Dictionary<string, cESM.bf> tbIds = new Dictionary<string, cESM.bf>();
@@ -73,11 +73,11 @@ public partial class cESM : BaseDBOperator
         {
             if (isReq)
             {
-                if (!eswar.dex("", esWa, localDba, ref reqContent, ref respContent, ref headers))
+                if (!eswar._Call("", esWa, localDba, ref reqContent, ref respContent, ref headers))
                 {
                     ThrowError(eswar.ErrInfo);
                 }
-                if (!eswar.dey(reqContent, respContent, headers, esWa, id_value))
+                if (!eswar._Call(reqContent, respContent, headers, esWa, id_value))
                 {
                     ThrowError(eswar.ErrInfo);
                 }
@@ -90,7 +90,7 @@ public partial class cESM : BaseDBOperator
         foreach (cESM.bf ef in tbIds.Values)
         {
             lastKk = ef.grpKey;
-            if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
+            if (!eswar._Call(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
             {
                 ThrowError(eswar.ErrInfo);
             }
@@ -101,16 +101,16 @@ public partial class cESM : BaseDBOperator
             {
                 if (acr(expr, distinctFromSelf, respContent, lastKk, fillManner, dataIn, webApiId))
                 {
-                    // Headers are cleared before the rebuild so the second dex call produces them
+                    // Headers are cleared before the rebuild so the second _Call produces them
                     // afresh instead of reusing the ones from the first call.
                     headers = null;
-                    if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
+                    if (!eswar._Call(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
                     {
                         ThrowError(eswar.ErrInfo);
                     }
                 }
             }
-            if (!eswar.dey(reqContent, respContent, headers, esWa, id_value))
+            if (!eswar._Call(reqContent, respContent, headers, esWa, id_value))
             {
                 ThrowError(eswar.ErrInfo);
             }

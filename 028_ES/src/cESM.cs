@@ -750,7 +750,7 @@ public partial class cESM : BaseDBOperator
 
         ESDelTaskRepo repo = new ESDelTaskRepo();
         repo.JoinTrans(this);
-        if (!repo.cka(refIds, refNames, refDBTableIds, tables))
+        if (!repo.RefreshSpec(refIds, refNames, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
     }
 
@@ -766,7 +766,7 @@ public partial class cESM : BaseDBOperator
 
         ESResaveTaskRepo repo = new ESResaveTaskRepo();
         repo.JoinTrans(this);
-        if (!repo.cln(refIds, refNames, refDBTableIds, tables))
+        if (!repo.RefreshSpec(refIds, refNames, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
     }
 
@@ -782,7 +782,7 @@ public partial class cESM : BaseDBOperator
 
         ESInitDataTaskRepo repo = new ESInitDataTaskRepo();
         repo.JoinTrans(this);
-        if (!repo.ckj(refIds, refNames, refDBTableIds, tables))
+        if (!repo.RefreshSpec_(refIds, refNames, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
     }
 

@@ -976,19 +976,19 @@ public partial class cTmpRepo : cBORepo
             }
             ESDelTaskRepo eSDelTaskRepo = new ESDelTaskRepo();
             eSDelTaskRepo.JoinTrans(this);
-            if (!eSDelTaskRepo.cjy(rtId))
+            if (!eSDelTaskRepo.RemoveTemplateSteps(rtId))
             {
                 ThrowError(eSDelTaskRepo.ErrInfo);
             }
             ESResaveTaskRepo eSResaveTaskRepo = new ESResaveTaskRepo();
             eSResaveTaskRepo.JoinTrans(this);
-            if (!eSResaveTaskRepo.cll(rtId))
+            if (!eSResaveTaskRepo.DeleteByRtId(rtId))
             {
                 ThrowError(eSResaveTaskRepo.ErrInfo);
             }
             ESInitDataTaskRepo eSInitDataTaskRepo = new ESInitDataTaskRepo();
             eSInitDataTaskRepo.JoinTrans(this);
-            if (!eSInitDataTaskRepo.ckh(rtId))
+            if (!eSInitDataTaskRepo.DeleteByRtId(rtId))
             {
                 ThrowError(eSInitDataTaskRepo.ErrInfo);
             }

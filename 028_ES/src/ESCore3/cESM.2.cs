@@ -572,7 +572,7 @@ using System.Security.Cryptography;
             {
                 ESUserRepo o = new ESUserRepo();
                 o.Connect(m_oConnState);
-                if (!o.efc(f.ScopeOfFpMatch, f.RtnTypeOnFpMatched, f.FldMeanForFpMatch, newCase, wiId, v, ref userIds, ref userTmps))
+                if (!o.getLoginUserList(f.ScopeOfFpMatch, f.RtnTypeOnFpMatched, f.FldMeanForFpMatch, newCase, wiId, v, ref userIds, ref userTmps))
                 {
                     SetErr(o.ErrInfo);
                     return false;
