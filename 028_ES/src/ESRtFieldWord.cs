@@ -504,7 +504,7 @@ public class ESRtFieldsWord : BOList<ESRtFieldWord>
         }
         private string allFldNames = "";
  
-        internal void cpt(ref ESRtTableWord x, bool all = false)
+        internal void LoadFieldsOnTables(ref ESRtTableWord x, bool all = false)
         {
             // All = true loads only the columns listed in allFldNames, so RtfNo, DataRng, Rf to
             // Ct, UpdTime, RtName, the second DtId, DtName, State and Style stay unread.
@@ -523,7 +523,7 @@ public class ESRtFieldsWord : BOList<ESRtFieldWord>
                 x.Fields.Add(of.Name, of, of.Id);
             }
         }
-        internal void cpt(ref ESRtTablesWord x, bool all = false)
+        internal void LoadFieldsOnTables(ref ESRtTablesWord x, bool all = false)
         {
             // An empty set returns without querying.
             if (x.Count == 0)
@@ -715,7 +715,7 @@ public class ESRtFieldsWord : BOList<ESRtFieldWord>
         /// Row irow is filled from field irow, then only the columns in fldnames are written. No
         /// transaction is opened here, and a failure throws.
         /// </summary>
-        internal void cpu(ESRtFieldsWord x, string fldnames)
+        internal void UpdateOrdAndGrpOrFilter(ESRtFieldsWord x, string fldnames)
         {
             ClearValues();
             for (int irow = 0; irow < x.Count; irow++)

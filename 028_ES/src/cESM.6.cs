@@ -132,7 +132,7 @@ public partial class cESM : BaseDBOperator
                 {
                     // Only string and text fields are decrypted, and only when non-empty.
                     if (field.BaseType == CESEnum_BaseType.esBaseTypeString || 
-                        field.BaseType == CESEnum_BaseType.esBaseTypeTxt)
+                        field.BaseType == CESEnum_BaseType.esBaseTypeNText)
                     {
                         if (value != null && value.ToString() != "")
                         {
@@ -250,7 +250,7 @@ public partial class cESM : BaseDBOperator
                     if (field.DataEncrypt)
                     {
                         if (field.BaseType == CESEnum_BaseType.esBaseTypeString
-                            || field.BaseType == CESEnum_BaseType.esBaseTypeTxt)
+                            || field.BaseType == CESEnum_BaseType.esBaseTypeNText)
                         {
                             if (value != null && value.ToString() != "")
                             {

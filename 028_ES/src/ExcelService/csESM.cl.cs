@@ -47,7 +47,7 @@ using CLDBCommon;
                 tmpRepo.PrepareLocalTemplate(yn, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
                 yn.dgs();
             }
-            yq = getRtTables(destRtId);
+            yq = GetRtTables(destRtId);
 
             cRuleNewCase krr;
             // Rule definitions are cached in zd per rule id, so repeated calls for one rule read
