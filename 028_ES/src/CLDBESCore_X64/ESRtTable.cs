@@ -5,7 +5,7 @@ namespace CLDBESCore_X64
     ///<summary>Table region of a Word report template</summary>
     public class ESRtTableWord : BOItem
     {
-        internal int cuh;
+        internal int SupportTrans;
 
         public int SheetId;
 
