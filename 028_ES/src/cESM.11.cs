@@ -570,7 +570,7 @@ public partial class cESM : BaseDBOperator
             return;
         }
         // A main server with no sub-servers has nobody to sync to.
-        if (setting.SyncRole == CESEnum_SyncRole.Main && setting.SubServers.Count == 0)
+        if (setting.SyncRole == CESEnum_SyncRole.Publisher && setting.SubServers.Count == 0)
         {
             return;
         }
@@ -585,13 +585,13 @@ public partial class cESM : BaseDBOperator
         // A main server writes one entry per sub-server. Any other role writes a single entry with
         // SubServerId 0.
         int serverCount = 1;
-        if (setting.SyncRole == CESEnum_SyncRole.Main)
+        if (setting.SyncRole == CESEnum_SyncRole.Publisher)
         {
             serverCount = setting.SubServers.Count;
         }
         for (int i = 0; i < serverCount; i++)
         {
-            if (setting.SyncRole == CESEnum_SyncRole.Main)
+            if (setting.SyncRole == CESEnum_SyncRole.Publisher)
             {
                 subServerId = setting.SubServers.Item(i).SubServerId;
             }

@@ -451,7 +451,7 @@ public partial class cESM : BaseDBOperator
 				}
 				// For example, field 12 on table 3 gives "update T3 set F12=? where kk=?", keyed
 				// by the entry from passing_stdIds.
-				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				sink_SqlStr = string.Format("update T{0} set F{1}=? where kk=?", eSRtField.RttId.ToString(), eSRtField.Id.ToString());
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", text);
@@ -515,7 +515,7 @@ public partial class cESM : BaseDBOperator
 				{
 					ThrowError($"There is no field with rtfId of {key} on template {rtId}");
 				}
-				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				sink_SqlStr = string.Format("update T{0} set F{1}=? where kk=?", eSRtField.RttId.ToString(), eSRtField.Id.ToString());
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", stdId);
