@@ -173,7 +173,7 @@ public class cWftDataTrans : BOList<CESType_wftDataTran>
     /// </summary>
     /// <param name="doc"></param>
     /// <returns></returns>
-    internal XmlElement saveToXml(XmlDocument doc)
+    internal XmlElement GetXML(XmlDocument doc)
     {
         //<DataTrans>
         //    <DataTran rtfIdFromName=”PAR1.针对的问题” ToRttName="当时采取的措施" rtfIdToName="母表的字段名称"    rtfIdTo=N087"/> 
@@ -208,7 +208,7 @@ public class cWftDataTrans : BOList<CESType_wftDataTran>
     /// <summary>
     /// rtfIdTo is read only when bSaveToXml is true; otherwise RtfIdTo stays 0.
     /// </summary>
-    internal void loadFromXml(XmlElement nRoot, string strFld, ESRtTables vcRts, bool bSaveToXml=false)
+    internal void TransLoad(XmlElement nRoot, string strFld, ESRtTables vcRts, bool bSaveToXml=false)
     {
         this.Clear();
 

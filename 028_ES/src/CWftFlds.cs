@@ -43,7 +43,7 @@ using System.Xml;
     /// </summary>
     /// <param name="doc"></param>
     /// <returns></returns>
-    internal XmlElement saveToXml(XmlDocument doc)
+    internal XmlElement GetXML(XmlDocument doc)
     {
         //<Flds>
         //    <Fld   rtfId="" rttId=""   EditAble="0/1" RecAuthDisp="成员|一般领导|主管领导"  /> 
@@ -82,7 +82,7 @@ using System.Xml;
     }   // function saveToXml
 
 
-    internal void loadFromXml(XmlElement nRoot, ESRtTables vcRts)
+    internal void FldLoad(XmlElement nRoot, ESRtTables vcRts)
     {
         CESType_wftFld fld = null;
         ESRtField vcFld = null;

@@ -25,7 +25,7 @@ public class cWftJointConds : BOList<CESType_wftJointCond>
     /// </summary>
     /// <param name="doc"></param>
     /// <returns></returns>
-    internal XmlElement saveToXml(XmlDocument doc)
+    internal XmlElement GetXML(XmlDocument doc)
     {
         //<JointConds>
         //    <JointCond rtfName=" rttId="" desp=""  /> 
@@ -59,7 +59,7 @@ public class cWftJointConds : BOList<CESType_wftJointCond>
     /// Conditions whose field no longer exists are dropped, and RtfId is taken from the current
     /// definition.
     /// </summary>
-    internal void loadFromXml(XmlElement nRoot, ESRtTables vcRts)
+    internal void Load(XmlElement nRoot, ESRtTables vcRts)
     {
         this.Clear();
 

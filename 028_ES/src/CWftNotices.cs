@@ -99,7 +99,7 @@ using System.Xml;
     /// </summary>
     /// <param name="doc"></param>
     /// <returns></returns>
-    internal XmlElement saveToXml(XmlDocument doc)
+    internal XmlElement Notices(XmlDocument doc)
     {
         // <Notices>
         //      <Notice noticeType= noticeTitle="" noticeSpec=""   DtName="" />   
@@ -130,7 +130,7 @@ using System.Xml;
         }
     }   // function saveToXml
 
-    internal void loadFromXml(XmlElement nRoot, ESRtTables vcRts)
+    internal void NoticeLoad(XmlElement nRoot, ESRtTables vcRts)
     {
         this.Clear();
 

@@ -28,7 +28,7 @@ using System.Xml;
     /// </summary>
     /// <param name="doc"></param>
     /// <returns></returns>
-    internal XmlElement saveToXml(XmlDocument doc)
+    internal XmlElement Rule(XmlDocument doc)
     {
         //<Rules>
         //    <Rule  RuleName=""  />         
@@ -57,7 +57,7 @@ using System.Xml;
         }
     }   // function saveToXml
 
-    internal void loadFromXml(XmlElement nRoot, cRules vcRules)
+    internal void RuleLoad(XmlElement nRoot, cRules vcRules)
     {
         this.Clear();
       

@@ -277,7 +277,7 @@ public class MbTodoList : DBQry
         try
         {
 
-            oRterTmpRec = base.GetRs("TName, WiDesc, RtId, TId, rtName, CheckoutBy, IconProp, WiDesc ", "ES_v_MbDoing", st, oPs);
+            oRterTmpRec = base.GetRs("TName, WiDesc, RtId, TId, rtName, CheckoutBy, IconProp, WiDesc ", "ES_v_MbDoing", st, oPs, "", 0);
 
             return oRterTmpRec;
         }

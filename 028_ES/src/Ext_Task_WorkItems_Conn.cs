@@ -364,7 +364,7 @@ public class WxWorkItemsRepository : BOSet
         ClearValuesAndFilter();
         // Returns only items in the Doing state assigned to this user. An empty list can also mean
         // the query failed, in which case the error is set.
-        MainTable.SetFilter("State", (int)CLESEnum.Enum_WFTaskState.Doing);
+        MainTable.SetFilter("State", (int)CESEnum_wiState.wiState_Open);
         MainTable.SetFilter("UserId", uId);
         // 获取多条记录方式
         if (MainTable.GetList())

@@ -67,7 +67,7 @@ public partial class cProcInstRepo : BOSet1
             wfs.Connect(m_oDba2Local);
             // wftId is an input as well as an output: it helps select the task and is then
             // overwritten with the task found.
-            cWfTask task = wfs.hfy(rtId, wftId);
+            cWfTask task = wfs.GetWfTask(rtId, wftId);
             wftId = task.TId;
             wftName = task.TName;
 

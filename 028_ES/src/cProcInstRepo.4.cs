@@ -191,7 +191,7 @@ public partial class cProcInstRepo : BOSet1
 
         string coStrInt = "";
         _GetTaskUsers(oper, "", wft, "", ref coStrInt
-            , new cProcInstRepo.fq { haz = starterId, hba = coms, hbb = val });
+            , new IdTextItem { Id = starterId, Text1 = coms, Text2 = val });
 
         // No handler is an acceptable result here and yields "".
         if (string.IsNullOrEmpty(coStrInt)) return "";//允许无办理人
@@ -221,7 +221,7 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="taskUsers">办理人</param>
     /// <param name="xQ"></param>
     /// <returns></returns>
-    internal string _GetTaskUsers(CESType_Operator oper, string val, cWfTask task, string piId, ref string taskUsers, cProcInstRepo.fq xQ = null)
+    internal string _GetTaskUsers(CESType_Operator oper, string val, cWfTask task, string piId, ref string taskUsers, IdTextItem xQ = null)
     {
         // The resolved handlers are returned only through taskUsers; the return value is always
         // "".
@@ -278,14 +278,14 @@ public partial class cProcInstRepo : BOSet1
             if (xQ != null)
             {
                 sftt = SubTable("ES_v_WiUserInfo");
-                sftt.SetFilter("UserId", xQ.haz);
+                sftt.SetFilter("UserId", xQ.Id);
                 if (!sftt.GetOne("DeptId,OrgId"))
                 {
                     ThrowError(sftt.ErrInfo);
                 }
                 if (sftt.RecordNum > 0)
                 {
-                    rolingId = xQ.haz;
+                    rolingId = xQ.Id;
                     rolingDeptId = sftt.GetFldValue<int>("DeptId");
                     rolingOrgId = sftt.GetFldValue<int>("OrgId");
                 }
@@ -354,7 +354,7 @@ public partial class cProcInstRepo : BOSet1
                         else
                         {
                             // In a test run the raw val string supplies the org values.
-                            orgVals = xQ.hbb;
+                            orgVals = xQ.Text2;
                         }
 
                         BOTable deptOrg = new BOTable();
@@ -433,7 +433,7 @@ public partial class cProcInstRepo : BOSet1
                     _GetActorUsers(scope, rolingId, commerId, ref taskUsers, piId, xQ);
                     break;
                 case CESEnum_wfScopeType.byField://根据表单某字段确定办理人
-                    _GetFieldUsers(scope, val, task.RtId, ref taskUsers, xQ != null ? xQ.hbb : null);
+                    _GetFieldUsers(scope, val, task.RtId, ref taskUsers, xQ != null ? xQ.Text2 : null);
                     break;
                 case CESEnum_wfScopeType.User://指定用户
                     Pubfunc.f_mergeSet(scope.UserIds, ref taskUsers, ',');
@@ -603,7 +603,7 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="coSectStr"></param>
     /// <param name="piId"></param>
     /// <param name="xQ"></param>
-    private void _GetActorUsers(CESType_wftAuthScope scope, int starterId, int senderId, ref string coSectStr, string piId, cProcInstRepo.fq xQ = null)
+    private void _GetActorUsers(CESType_wftAuthScope scope, int starterId, int senderId, ref string coSectStr, string piId, IdTextItem xQ = null)
     {
         if (scope.ScopeType != CESEnum_wfScopeType.Actor)
         {
@@ -633,7 +633,7 @@ public partial class cProcInstRepo : BOSet1
         }
 
         // AllActor collects every user who completed a work item of this instance, plus the
-        // sender. In a test run it takes xQ.hba, which TestTaskUser builds from coms plus the
+        // sender. In a test run it takes xQ.Text1, which TestTaskUser builds from coms plus the
         // starter and the sender.
         if (sendAndInit)
         {
@@ -651,7 +651,7 @@ public partial class cProcInstRepo : BOSet1
             }
             else
             {
-                rScope = xQ.hba;
+                rScope = xQ.Text1;
             }
         }
 

@@ -266,7 +266,7 @@ public class cWftAuth
     /// </summary>
     /// <param name="doc"></param>
     /// <returns></returns>
-    internal XmlElement saveToXml(XmlDocument doc)
+    internal XmlElement Auth(XmlDocument doc)
     {
 
         //<Auth AuthType="1">
@@ -309,7 +309,7 @@ public class cWftAuth
         }
     }   // function saveToXml
 
-    internal void loadFromXml(XmlElement nAuth, ESRoles vcRoles,   ESDepts vcDepts,  ESRtTables vcRts)
+    internal void AuthLoad(XmlElement nAuth, ESRoles vcRoles,   ESDepts vcDepts,  ESRtTables vcRts)
     {
 
 

@@ -938,8 +938,8 @@ public class cWorkflow : BOItem
             el.SetAttribute("pDesc", PDesc);
             el.SetAttribute("showAll", ShowAll ? "1" : "0");
             el.SetAttribute("enable", Enable ? "1" : "0");
-            el.AppendChild(Tasks.hds(xmlDoc));
-            el.AppendChild(Links.hbp(xmlDoc));
+            el.AppendChild(Tasks.Tasks(xmlDoc));
+            el.AppendChild(Links.ToXml(xmlDoc));
             if (graphicNode != null)
             {
                 el.AppendChild(graphicNode);

@@ -1,0 +1,304 @@
+using System;
+using CLDBCommon;
+
+/// <summary>
+/// 工作流仓储: the process of a template (ES_WorkFlow, one row per process) and its tasks (ES_WfTask). It is
+/// connected to the server or, in the case and process code (cESM, cProcInstRepo), to the local copy of the
+/// template. The designer's spec (PSpec) is not read here: the tasks and their flags come from ES_WfTask.
+/// </summary>
+public class cWorkflowRepo : BOSet1
+{
+    private const string TaskFields = "TId,RtId,PId,TType,TName,TDesc,Flag,IfReadOnly,CanReturn,SavePrompt,DelFlag,LogoutAfterCommit,SaveRetData,BackData,CanBatchDealWi";
+
+    /// <summary>
+    /// 判断模板是否存在工作流
+    /// </summary>
+    /// <param name="rtId"></param>
+    /// <param name="chkEnable">true: only an enabled workflow counts</param>
+    public bool HasWorkflow(string rtId, bool chkEnable = true)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        if (chkEnable)
+            where.SetInt(1, "Enable", 1);
+        IESRecordset rs = m_oDba.SelectTable("ES_WorkFlow", "PId", where);
+        return rs != null && rs.rowCount > 0;
+    }
+
+    /// <summary>
+    /// The task tId of the workflow of rtId; with tId 0, its start task. Null, with the error set, when there is none.
+    /// </summary>
+    public cWfTask GetWfTask(string rtId, int tId)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        if (tId == 0)
+            where.SetInt(1, "TType", (int)CESEnum_wfTaskType.startTask);
+        else
+            where.SetInt(1, "TId", tId);
+        cWfTasks tasks = ReadTasks(where);
+        if (tasks.Count == 0)
+        {
+            SetErr("Error in cWorkflowRepo.GetWfTask: no task " + tId + " in the workflow of " + rtId, CESEnum_ErrType.Customed);
+            return null;
+        }
+        return tasks.Item(0);
+    }
+
+    /// <summary>
+    /// 取一个任务
+    /// </summary>
+    public cWfTask GetOneTask(int tId, bool withDeleted = true)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetInt(0, "TId", tId);
+        cWfTasks tasks = ReadTasks(where);
+        if (tasks.Count == 0 || (!withDeleted && tasks.Item(0).IfDel))
+        {
+            SetErr("Error in cWorkflowRepo.GetOneTask: no task " + tId, CESEnum_ErrType.Customed);
+            return null;
+        }
+        return tasks.Item(0);
+    }
+
+    /// <summary>
+    /// The tasks of a comma list of task ids.
+    /// </summary>
+    public cWfTasks GetTasksByTids(string tIds)
+    {
+        ClearErr();
+        cWfTasks tasks = new cWfTasks();
+        foreach (string id in (tIds ?? "").Split(','))
+        {
+            int tId;
+            if (!int.TryParse(id, out tId) || tasks.ContainsId(tId))
+                continue;
+            cESParams where = new cESParams();
+            where.SetInt(0, "TId", tId);
+            foreach (cWfTask t in ReadTasks(where))
+                tasks.Add(t);
+        }
+        return tasks;
+    }
+
+    /// <summary>
+    /// 取流程 pId, with its tasks.
+    /// </summary>
+    public cWorkflow GetOne(int pId, bool withDeleted = false)
+    {
+        cESParams where = new cESParams();
+        where.SetInt(0, "PId", pId);
+        return ReadWorkflow(where, withDeleted);
+    }
+
+    /// <summary>
+    /// 取模板 rtId 的流程, with its tasks.
+    /// </summary>
+    public cWorkflow GetOne(string rtId, bool withDeleted = false, bool b2 = false, bool b3 = false, bool b4 = false)
+    {
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        return ReadWorkflow(where, withDeleted);
+    }
+
+    /// <summary>
+    /// The workflow of rtId that holds the task tId.
+    /// </summary>
+    public cWorkflow GetOneWorkflow(string rtId, int tId)
+    {
+        cWorkflow wf = GetOne(rtId, true);
+        if (wf != null && !wf.Tasks.ContainsId(tId))
+        {
+            SetErr("Error in cWorkflowRepo.GetOneWorkflow: no task " + tId + " in the workflow of " + rtId, CESEnum_ErrType.Customed);
+            return null;
+        }
+        return wf;
+    }
+
+    /// <summary>
+    /// 删除模板的工作流: its tasks with their notices, rules and actor scopes, then the process.
+    /// </summary>
+    public bool Delete(string rtId)
+    {
+        ClearErr();
+        try
+        {
+            cESParams where = new cESParams();
+            where.SetText(0, "RtId", rtId);
+            string sub = "TId in (select TId from ES_WfTask where RtId = ?)";
+            foreach (string table in new string[] { "ES_WftNotices", "ES_WftRules", "ES_WftAuthScope" })
+            {
+                string sql = "delete from " + table + " where " + sub;
+                if (!m_oDba.ExecSql(ref sql, where))
+                    ThrowError(m_oDba.errDescription);
+            }
+            if (!m_oDba.DeleteTable("ES_WfTask", where) || !m_oDba.DeleteTable("ES_WorkFlow", where))
+                ThrowError(m_oDba.errDescription);
+            return true;
+        }
+        catch (ESCustomedException ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+        catch (Exception ex)
+        {
+            SetErr("Error in cWorkflowRepo.Delete: " + ex.Message, CESEnum_ErrType.Customed);
+            return false;
+        }
+    }
+
+    /// <summary>
+    /// 保存流程: the process row and its tasks. A new process or task gets its id here; a task marked IfDel is
+    /// deleted.
+    /// </summary>
+    public bool Save(ref cWorkflow wf)
+    {
+        ClearErr();
+        try
+        {
+            bool isNew = wf.PId == 0 || !wf.ExistsInDB;
+            if (wf.PId == 0)
+                wf.PId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdPid);
+            cESParams vals = new cESParams();
+            vals.SetText(0, "RtId", wf.RtId);
+            vals.SetText(1, "PName", wf.PName);
+            vals.SetText(2, "PDesc", wf.PDesc);
+            vals.SetInt(3, "Enable", wf.Enable ? 1 : 0);
+            vals.SetInt(4, "ShowSelf", wf.ShowSelf ? 1 : 0);
+            vals.SetText(5, "Graphic", wf.Graphic);
+            vals.SetDate(6, "UpdTime", DateTime.Now);
+            cESParams where = new cESParams();
+            where.SetInt(0, "PId", wf.PId);
+            if (isNew)
+            {
+                vals.SetInt(7, "PId", wf.PId);
+                if (!m_oDba.InsertTable("ES_WorkFlow", vals))
+                    ThrowError(m_oDba.errDescription);
+            }
+            else if (!m_oDba.UpdateTable("ES_WorkFlow", vals, where))
+                ThrowError(m_oDba.errDescription);
+
+            foreach (cWfTask t in wf.Tasks)
+                SaveTask(wf, t);
+            wf.__n280381b4c8703632d91e387f();
+            return true;
+        }
+        catch (ESCustomedException ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+        catch (Exception ex)
+        {
+            SetErr("Error in cWorkflowRepo.Save: " + ex.Message, CESEnum_ErrType.Customed);
+            return false;
+        }
+    }
+
+    private void SaveTask(cWorkflow wf, cWfTask t)
+    {
+        cESParams where = new cESParams();
+        if (t.IfDel)
+        {
+            if (t.TId_0 != 0)
+            {
+                where.SetInt(0, "TId", t.TId_0);
+                if (!m_oDba.DeleteTable("ES_WfTask", where))
+                    ThrowError(m_oDba.errDescription);
+            }
+            return;
+        }
+        bool isNew = t.TId == 0 || t.TId_0 == 0;
+        if (t.TId == 0)
+            t.TId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdTId);
+        t.PId = wf.PId;
+        t.RtId = wf.RtId;
+        cESParams vals = new cESParams();
+        vals.SetText(0, "RtId", t.RtId);
+        vals.SetInt(1, "PId", t.PId);
+        vals.SetInt(2, "TType", (int)t.TType);
+        vals.SetText(3, "TName", t.TName);
+        vals.SetText(4, "TDesc", t.TDesc);
+        vals.SetInt(5, "Flag", (int)t.Flag);
+        vals.SetInt(6, "IfReadOnly", t.IfReadOnly ? 1 : 0);
+        vals.SetInt(7, "CanReturn", (int)t.ReturnType);
+        vals.SetText(8, "SavePrompt", t.SavePrompt);
+        vals.SetInt(9, "DelFlag", 0);
+        vals.SetInt(10, "LogoutAfterCommit", t.LogoutAfterCommit ? 1 : 0);
+        vals.SetInt(11, "SaveRetData", t.SaveRetData ? 1 : 0);
+        vals.SetInt(12, "BackData", t.BackData ? 1 : 0);
+        vals.SetInt(13, "CanBatchDealWi", t.CanBatchDealWi ? 1 : 0);
+        where.SetInt(0, "TId", t.TId);
+        if (isNew)
+        {
+            vals.SetInt(14, "TId", t.TId);
+            if (!m_oDba.InsertTable("ES_WfTask", vals))
+                ThrowError(m_oDba.errDescription);
+        }
+        else if (!m_oDba.UpdateTable("ES_WfTask", vals, where))
+            ThrowError(m_oDba.errDescription);
+        t.TId_0 = t.TId;
+    }
+
+    private cWorkflow ReadWorkflow(cESParams where, bool withDeleted)
+    {
+        ClearErr();
+        IESRecordset rs = m_oDba.SelectTable("ES_WorkFlow", "PId,RtId,PName,PDesc,Enable,ShowSelf,Graphic", where);
+        if (rs == null || rs.rowCount == 0)
+        {
+            SetErr("Error in cWorkflowRepo.GetOne: no workflow", CESEnum_ErrType.Customed);
+            return null;
+        }
+        cWorkflow wf = new cWorkflow();
+        wf.PId = rs.get_fieldsInt("PId");
+        wf.RtId = rs.get_fieldsText("RtId");
+        wf.PName = rs.get_fieldsText("PName");
+        wf.PDesc = rs.get_fieldsText("PDesc");
+        wf.Enable = rs.get_fieldsInt("Enable") != 0;
+        wf.ShowSelf = rs.get_fieldsInt("ShowSelf") != 0;
+        wf.Graphic = rs.get_fieldsText("Graphic");
+        cESParams byPId = new cESParams();
+        byPId.SetInt(0, "PId", wf.PId);
+        foreach (cWfTask t in ReadTasks(byPId))
+        {
+            if (withDeleted || !t.IfDel)
+                wf.AddTask(t);
+        }
+        wf.__n280381b4c8703632d91e387f();
+        return wf;
+    }
+
+    private cWfTasks ReadTasks(cESParams where)
+    {
+        cWfTasks tasks = new cWfTasks();
+        IESRecordset rs = m_oDba.SelectTable("ES_WfTask", TaskFields, where, "TId");
+        while (rs != null && !rs.eof)
+        {
+            cWfTask t = new cWfTask();
+            t.TType = (CESEnum_wfTaskType)rs.get_fieldsInt("TType");
+            t.TId = rs.get_fieldsInt("TId");
+            t.TId_0 = t.TId;
+            t.RtId = rs.get_fieldsText("RtId");
+            t.PId = rs.get_fieldsInt("PId");
+            t.TName = rs.get_fieldsText("TName");
+            t.TDesc = rs.get_fieldsText("TDesc");
+            t.Flag = (CESEnum_wftaskCoManner)rs.get_fieldsInt("Flag");
+            t.IfReadOnly = rs.get_fieldsInt("IfReadOnly") != 0;
+            t.ReturnType = (CESEnum_wfTaskReturnType)rs.get_fieldsInt("CanReturn");
+            t.SavePrompt = rs.get_fieldsText("SavePrompt");
+            t.IfDel = rs.get_fieldsInt("DelFlag") != 0;
+            t.LogoutAfterCommit = rs.get_fieldsInt("LogoutAfterCommit") != 0;
+            t.SaveRetData = rs.get_fieldsInt("SaveRetData") != 0;
+            t.BackData = rs.get_fieldsInt("BackData") != 0;
+            t.CanBatchDealWi = rs.get_fieldsInt("CanBatchDealWi") != 0;
+            t.Exist = true;
+            tasks.Add(t);
+            rs.MoveNext();
+        }
+        return tasks;
+    }
+}
