@@ -680,7 +680,7 @@ public partial class cProcInstRepo : BOSet1
         // given.
         if (pBOs.Count == 0)
         {
-            gxd.hhx(wiId, ref pBOs);
+            gxd.getNextWis(wiId, ref pBOs);
         }
 
         foreach (cWorkItem bo in pBOs)
@@ -702,7 +702,7 @@ public partial class cProcInstRepo : BOSet1
     internal bool HasDoneWorkItem(string wiId)
     {
         cWorkItems bos = new cWorkItems();
-        gxd.hhx(wiId, ref bos);
+        gxd.getNextWis(wiId, ref bos);
         foreach (cWorkItem bo in bos)
         {
             // Only other items count, and those with hom set are ignored. One completed or saved
@@ -790,7 +790,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 ThrowError(msg);
             }
-            if (!gxd.hih(bo, ref pFinExecWis)) //删除节点关联表中的记录并修改关联节点状态
+            if (!gxd.deleteWorkItem(bo, ref pFinExecWis)) //删除节点关联表中的记录并修改关联节点状态
             {
                 ThrowError(gxd.ErrInfo);
             }
@@ -948,7 +948,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 gyi(pWorkItem);
             }
-            gxd.hii(pWorkItem, ref pBOs, pDelFromQry);
+            gxd.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
 
             // Items collected in realBackWis still list pWorkItem in hgu. The id is stripped from
             // each of them here, and each is then saved through hif.

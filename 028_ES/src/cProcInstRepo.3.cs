@@ -510,7 +510,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             recolorWiId = "";
             return true;
         }
-        gxd.hhx(prevWiId, ref workItems);
+        gxd.getNextWis(prevWiId, ref workItems);
         //使自己和NextWiIdList变为newWi，prevWiIdList不变成newWi（因为要跳到已经done的PrevWi）
         if (workItems.ContainsKey(curWiId))
         {
@@ -624,7 +624,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         // Every branch item found is rebuilt through hhx and set back to wait.
         foreach (string switchedWiId in switchedWiIds)
         {
-            gxd.hhx(switchedWiId, ref workItems);
+            gxd.getNextWis(switchedWiId, ref workItems);
             if (workItems.ContainsKey(switchedWiId))
             {
                 workItems.Item(switchedWiId).State = CESEnum_wiState.wiState_Wait;
@@ -702,7 +702,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
     private bool gyw(string wiId, string arg, ref string result)
     {
-        gxd.hib(wiId);
+        gxd.getWorkItem(wiId);
         return false;
     }
 
@@ -717,7 +717,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         // memory at the OnStartProc state with First = 2.
         if (string.IsNullOrEmpty(autoPiId))
         {
-            w = gxd.hib(wiId);
+            w = gxd.getWorkItem(wiId);
         }
         else //auto wi
         {
@@ -731,7 +731,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             w.First = 2;
             w.WiType = CESEnum_wiType.NormalWi;
         }
-        gxd.hin(wiId, oper, stopAfterCommit, autoCommitType, w.First, remark);
+        gxd.setWiCompleted(wiId, oper, stopAfterCommit, autoCommitType, w.First, remark);
         if (stopAfterCommit)
         {
             //处理自动流程任务的人员信息
@@ -755,7 +755,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             cWfTask task = wfRepo.GetOneTask(autoTaskId);
             //注册传入参数
             had(oper, task, w, anchorTaskType, remark);
-            committed = gxd.hjc(w, oper.UserId);
+            committed = gxd.ExistsComedInSameStageWi(w, oper.UserId);
             string rtId = w.RtId;
             string piId = w.PiId;
             string nextTaskIds = "";
@@ -763,7 +763,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             if (w.WiType == CESEnum_wiType.MultiFillWi)
             {
                 string nextWiId_forMulti = "";
-                bool gems_out = gxd.him(wiId, oper, ref nextWiId_forMulti, ref nextTaskIds, ref currWf, rcId, anchorTaskType);
+                bool gems_out = gxd.completeVirtualWi(wiId, oper, ref nextWiId_forMulti, ref nextTaskIds, ref currWf, rcId, anchorTaskType);
                 if (!gems_out)
                     return;
                 wiId = nextWiId_forMulti;
@@ -777,11 +777,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 gza(piId, 1);
                 if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                    prompt = haa(w, gxo.hav, gxo.hay);
+                    prompt = haa(w, gxo.Text1, gxo.Text3);
                 return;
             }
             // A read-only parallel item stops here whenever hio reports true for these next tasks.
-            if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && gxd.hio(rcId, nextTaskIds))
+            if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && gxd.existsWiOfTasks(rcId, nextTaskIds))
                 return;
             Dictionary<int, string> presetFillers = new Dictionary<int, string>();
             string[] parts = null;
@@ -831,8 +831,8 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 }
             }
             if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                prompt = haa(w, gxo.hav, gxo.hay);
-            message = gxo.hax;
+                prompt = haa(w, gxo.Text1, gxo.Text3);
+            message = gxo.Text4;
         }
     }
 

@@ -61,7 +61,7 @@ public partial class cProcInstRepo : BOSet1
                     // A startTask with no resolved handler falls back to the ComBy of the work
                     // item found by hic. If there is none, it falls back to the logged-in user, so
                     // a start task never lacks a handler.
-                    cWorkItem tiWi = gxd.hic(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
+                    cWorkItem tiWi = gxd.getOne(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
                     if (tiWi != null && tiWi.ComBy != 0)
                     {
                         coStrInt = tiWi.ComBy.ToString();
@@ -109,11 +109,11 @@ public partial class cProcInstRepo : BOSet1
             }
 
             //待办任务、待办Coms返回参数
-            Pubfunc.f_appItemToList(cwt.TName, ref gxo.hav, ",", false);
+            Pubfunc.f_appItemToList(cwt.TName, ref gxo.Text1, ",", false);
             // The same handler string is appended with "," and with "|", so the second list can
             // keep one group per task.
-            Pubfunc.f_appItemToList(coStrInt, ref gxo.haw, ",", false);
-            Pubfunc.f_appItemToList(coStrInt, ref gxo.hay, "|", false);
+            Pubfunc.f_appItemToList(coStrInt, ref gxo.Text2, ",", false);
+            Pubfunc.f_appItemToList(coStrInt, ref gxo.Text3, "|", false);
 
             return createdWiId;
         }
@@ -862,7 +862,7 @@ public partial class cProcInstRepo : BOSet1
             _CreateWi_Notice(oper, curTask, ref wi, val, tm, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
 
         }
-        gxd.hip(wi);
+        gxd.addWi(wi);
 
         return wiid;
 

@@ -544,7 +544,7 @@ public partial class cProcInstRepo : BOSet1
 
         
         // 创建数据到数据库
-        gxd.hip(wis);
+        gxd.addWi(wis);
      
 
         return piids;
@@ -579,7 +579,7 @@ public partial class cProcInstRepo : BOSet1
         wix = _CreateWi(opUser, wft, piidx, piId, rcid, piids, "", default(System.DateTime), default(System.DateTime), "", true, piids, false);
 
         wis.Add(wix.WiId, wix, 0);
-        gxd.hip(wis);
+        gxd.addWi(wis);
 
         return piids;
     }
@@ -595,7 +595,7 @@ public partial class cProcInstRepo : BOSet1
 
         bool find = false;
         cWorkItem dest = null;
-        cWorkItems wis = gxd.hid(wft, wfPath, ref find);
+        cWorkItems wis = gxd.getWorkItemsBelongToP(wft, wfPath, ref find);
         if (wis.Count == 0)
         {
             // When the stored lookup finds none, items created earlier in this run and not yet
@@ -656,7 +656,7 @@ public partial class cProcInstRepo : BOSet1
             
             // The item is saved first and then kept in memory, so later branches in the same run
             // find it without a query.
-            gxd.hip(dest); // 先插入数据库
+            gxd.addWi(dest); // 先插入数据库
             gxp.Add(dest);
         }
         else
@@ -666,11 +666,11 @@ public partial class cProcInstRepo : BOSet1
             if (!Pubfunc.f_itemExists(uids, dest.hha, ","))
             {   // 待处理的人数加 1
                 // Adds the handlers so the joint item counts one more pending branch.
-                gxd.hiq(ref dest, uids);
+                gxd.addSubWi(ref dest, uids);
             }
         }
 
-        gxd.hit(op, wft, dest, ref cases, ref wf, desc);
+        gxd.completeWi(op, wft, dest, ref cases, ref wf, desc);
        
         return dest.WiId;
     }

@@ -192,7 +192,7 @@ public partial class cProcInstRepo : BOSet1
 
     internal cWorkItem GetWorkItem(string wiId)
     {
-        return this.gxd.hib(wiId);
+        return this.gxd.getWorkItem(wiId);
     }
     /// <summary>
     /// Stops every case in the comma-separated rcIds, for example "a,b" becomes the SQL list

@@ -326,7 +326,7 @@ using System.Web;
                 {
                     CurWi = this.OprEvtNewWiAndCase(OpOperator, WtBefTask, WiIds[i], WhichWfId, BefWiId, TargetUserName, "",
                         DateTime.MinValue, DateTime.MinValue, "", false, "", false);
-                    this.gxd.AddWorkItem(CurWi);
+                    this.gxd.addWi(CurWi);
                 }
                 if (WtBefTask.DataTrans.Count == 0)
                 {
@@ -374,9 +374,9 @@ using System.Web;
                     // Only ordinary hand-ons add to the next task and user lists used by the save
                     // prompt. The user groups are separated by "|" so that _GetSavePrompt can pair
                     // each group with its task.
-                    Pubfunc.f_appItemToList(TmplTask.TName, ref gxo.NextTaskNames, ",", false);
-                    Pubfunc.f_appItemToList(WhichFld, ref gxo.NextOperators, ",", false);
-                    Pubfunc.f_appItemToList(WhichFld, ref gxo.NextUserIds, "|", false);
+                    Pubfunc.f_appItemToList(TmplTask.TName, ref gxo.Text1, ",", false);
+                    Pubfunc.f_appItemToList(WhichFld, ref gxo.Text2, ",", false);
+                    Pubfunc.f_appItemToList(WhichFld, ref gxo.Text3, "|", false);
                 }
                 #endregion
 
@@ -559,7 +559,7 @@ using System.Web;
                             {
                                 _CreateWi_Notice(OpOperator, WtBefTask, ref NewWi, fqwiid, CaseDesc, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
                             }
-                            this.gxd.AddWorkItem(NewWi);
+                            this.gxd.addWi(NewWi);
 
                             //'插入回填数据
                             try
@@ -583,7 +583,7 @@ using System.Web;
                                 //---快速打开 ---------------------
                                 if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), DestTasks[SelfAccCond], ",") == true)
                                 {
-                                    Pubfunc.f_appItemToList(rcId + ":" + wiId, ref gxo.QuickOpenWis, ",", false);
+                                    Pubfunc.f_appItemToList(rcId + ":" + wiId, ref gxo.Text5, ",", false);
                                 }
                                 //---发邮件和短信
                                 if (TmplTask.IfSendSms == true || TmplTask.IfSendEmail == true || TmplTask.IfSendNews == true || TmplTask.IfSendWxAndDing == true)
@@ -706,7 +706,7 @@ using System.Web;
                             }
                             if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), DestTasks[i], ",") == true)
                             {
-                                Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref gxo.QuickOpenWis, ",", false);
+                                Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref gxo.Text5, ",", false);
                             }
                             Pubfunc.f_appItemToList(wiId, ref ZgdAccUids, ",", false);
                         }// for i

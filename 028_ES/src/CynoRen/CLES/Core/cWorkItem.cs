@@ -45,14 +45,33 @@ public class cWorkItem : BOItem, IComparable {
     public string NoticeSpec = "";
     public string MailTo = "";
     internal DateTime OrderTime = new DateTime();
-    internal string SubWiIds = "";
+    internal string subWi = "";
     internal string ComSubWiIds = "";
-    internal CESEnum_wftaskCoManner CoManner = CESEnum_wftaskCoManner.unknown;
+    internal CESEnum_wftaskCoManner wftaskCoManner = CESEnum_wftaskCoManner.unknown;
     internal bool CoFlag = false;
     internal int CoNum = 0;
     internal string ExtData1 = "";
     internal string ExtData2 = "";
     internal string CoWiIds = "";
+    // Work-item links and counters that the process and work-item repositories keep on the item.
+    internal string prevWi = "";
+    internal string nextWi = "";
+    internal string toUser = "";
+    internal string toId = "";
+    internal string hgu = "";
+    internal string hgv = "";
+    internal string hgy = "";
+    internal string hha = "";
+    internal bool hom = false;
+    internal bool hon = false;
+    internal bool hop = false;
+    internal int hhb = 0;
+    internal bool canWatchWfProc = false;
+    internal bool needDel = false;
+    internal bool isRouteOrOutWi = false;
+    internal bool delByProcess = false;
+    public int SubWiNum = 0;
+    public int SubWiComp = 0;
     public CESEnum_wiState State;
     public CESEnum_wiState1 State1;
     public CESEnum_wiType WiType;
@@ -122,12 +141,12 @@ public class cWorkItem : BOItem, IComparable {
     }
     internal int SubWiCount {
         get {
-            if (string.IsNullOrEmpty(SubWiIds)) {
+            if (string.IsNullOrEmpty(subWi)) {
                 return 0;
             }
             // Counts comma-separated entries; "a,b,c" gives 3, and an empty string gives 0 rather
             // than 1.
-            return SubWiIds.Split(',').Length;
+            return subWi.Split(',').Length;
         }
     }
     internal int ComSubWiCount {
