@@ -74,7 +74,7 @@ using System.Xml;
     }   // function Default
 
 
-    internal void getJobNotice(CESEnum_wftNoticeType noticeType, ref string title, ref string spec)
+    internal void hcf(CESEnum_wftNoticeType noticeType, ref string title, ref string spec)
     {
         title = "";
         spec = "";

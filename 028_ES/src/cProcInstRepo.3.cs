@@ -711,7 +711,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
     internal void gyx(CESType_Operator oper, string rcId, string anchorTaskType, string wiId, ref bool reserved, ref bool committed, ref string prompt, ref string message, ref string newWiIds, bool stopAfterCommit = false, string remark ="", Enum_AutoCommitType autoCommitType = Enum_AutoCommitType.None, bool reserved1 = false, bool reserved2 = false, string presetFillerList = "", string autoPiId = "", int autoTaskId = 0, string autoRtId = "")
     {
-        haf();
+        ResetNoticeBuffer();
         cWorkItem w = null;
         // Without autoPiId, the work item is loaded. Otherwise an automatic item is built in
         // memory at the OnStartProc state with First = 2.
@@ -754,7 +754,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             wfRepo.Connect(st);
             cWfTask task = wfRepo.GetOneTask(autoTaskId);
             //注册传入参数
-            had(oper, task, w, anchorTaskType, remark);
+            SendDoneNotice(oper, task, w, anchorTaskType, remark);
             committed = gxd.ExistsComedInSameStageWi(w, oper.UserId);
             string rtId = w.RtId;
             string piId = w.PiId;
@@ -777,7 +777,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 gza(piId, 1);
                 if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                    prompt = haa(w, gxo.Text1, gxo.Text3);
+                    prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
                 return;
             }
             // A read-only parallel item stops here whenever hio reports true for these next tasks.
@@ -817,11 +817,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                     if (presetFillers.ContainsKey(nextTaskId))
                         fillers = presetFillers[nextTaskId];
                     else
-                        gzc(oper, anchorTaskType, nextTask, piId, ref fillers);
+                        _GetTaskUsers(oper, anchorTaskType, nextTask, piId, ref fillers);
                 }
                 // After the first parallel start task, later branches are created with the last
                 // argument set to true.
-                newWiId = gzb(oper, rcId, wiId, piId, nextTaskId, currWf, anchorTaskType, fillers, remark, null, !isFirstBranch);
+                newWiId = createWorkItem4Task(oper, rcId, wiId, piId, nextTaskId, currWf, anchorTaskType, fillers, remark, null, !isFirstBranch);
                 Pubfunc.f_appItemToList(newWiId, ref newWiIds, ",");
                 gyy(wiId, nextTaskId);
                 if (nextTask.TType == CESEnum_wfTaskType.startTask || nextTask.TType == 0)
@@ -831,7 +831,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 }
             }
             if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                prompt = haa(w, gxo.Text1, gxo.Text3);
+                prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
             message = gxo.Text4;
         }
     }

@@ -85,7 +85,7 @@ public partial class cProcInstRepo : BOSet1
         DateTime dtTl = new DateTime();
         if (cwt.DLType.IfDeadLine != CESEnum_SelectionType.noLimit)
         {
-            hae(cwt, ref dtDl, ref dtTl, val);
+            CalcDeadline(cwt, ref dtDl, ref dtTl, val);
 
         }
 
@@ -101,10 +101,10 @@ public partial class cProcInstRepo : BOSet1
                     createdWiId = createWorkItemExclusive(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl);
                     break;
                 case CESEnum_wftaskCoManner.parallel:
-                    createdWiId = gzo(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl, ifParallel);
+                    createdWiId = _CreateWis(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl, ifParallel);
                     break;
                 case CESEnum_wftaskCoManner.MultiFill:
-                    createdWiId = gzr(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl);
+                    createdWiId = createWorkItemExclusive(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl);
                     break;
             }
 
@@ -122,7 +122,7 @@ public partial class cProcInstRepo : BOSet1
         {
             string taskIds = "";
             cWorkflow subWfDef = null;
-            string subPiDefKeyCur = gzs(cwt, oper, piId, defId, ref taskIds, ref subWfDef, curWiId, val, tm, curTask);
+            string subPiDefKeyCur = _CreateWiForJoint(cwt, oper, piId, defId, ref taskIds, ref subWfDef, curWiId, val, tm, curTask);
             // An empty key from gzs means no sub-flow is started.
             if (string.IsNullOrEmpty(subPiDefKeyCur))
             {
@@ -165,7 +165,7 @@ public partial class cProcInstRepo : BOSet1
         {
             cTmpRepo ctr = new cTmpRepo(m_oConnState, "", "");
             ctr.PrepareLocalTemplate(gxj, cwt.RtIdNew);
-            createdWiId = gzw(cwt, oper, coStrInt, piId, defId, curWiId, val, tm);
+            createdWiId = OprEvtNewWis(cwt, oper, coStrInt, piId, defId, curWiId, val, tm);
         }
 
         return createdWiId;
@@ -464,7 +464,7 @@ public partial class cProcInstRepo : BOSet1
         }
 
         if (!string.IsNullOrEmpty(taskUsers))
-            taskUsers = hac(taskUsers);
+            taskUsers = FilterActiveUserIds(taskUsers);
         return "";
     }
 
@@ -849,7 +849,7 @@ public partial class cProcInstRepo : BOSet1
 
         // One work item id covers all handlers in coStr.
         string wiid = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdWiId, 1);
-        cWorkItem wi = gzn(oper, curTask, wiid, wiPiId, curWiId, defId, coStr, dl, tl, tm, false, "", false);
+        cWorkItem wi = _CreateWi(oper, curTask, wiid, wiPiId, curWiId, defId, coStr, dl, tl, tm, false, "", false);
 
         if (curTask.IfSendSms
              || curTask.IfSendEmail//构造邮件

@@ -67,15 +67,15 @@ public partial class cProcInstRepo : BOSet1
                 wft.TName, null,null, true);
         }
 
-        ra1.vs.Clear();
-        ra1.vs.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
+        ra1.ajo.Clear();
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
         // #28775 限至
-        ra1.vs.Add(RulePubFunc.cst_SysVar_DlDate, wi.DlDate > new System.DateTime(1900, 1, 1) ? wi.DlDate.ToString() : GetErrMsg(35543, new string[0]));
-        ra1.vs.Add(RulePubFunc.cst_SysVar_userTodo, rusNames);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_ComBy, opUser.UserName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_DlDate, wi.DlDate > new System.DateTime(1900, 1, 1) ? wi.DlDate.ToString() : GetErrMsg(35543, new string[0]));
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_userTodo, rusNames);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_ComBy, opUser.UserName);
         string smTxt;
         string smTxt1;
         string ntTxt;
@@ -227,19 +227,19 @@ public partial class cProcInstRepo : BOSet1
         cRuleAgent ra1 = new cRuleAgent();
         ra1.Connect(m_oConnState, "", m_sLocalDbKey);
         ra1.InitForApp(wft.RtId, opUser.UserId, rcid, kk, wft.TName, null, null, true);
-        ra1.vs.Clear();
-        ra1.vs.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_CreBy, createName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_DlDate, dlDate > new System.DateTime(1900, 1, 1) ? dlDate.ToString() : GetErrMsg(35543, new string[0]));
-        ra1.vs.Add(RulePubFunc.cst_SysVar_userTodo, "");
+        ra1.ajo.Clear();
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_CreBy, createName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_DlDate, dlDate > new System.DateTime(1900, 1, 1) ? dlDate.ToString() : GetErrMsg(35543, new string[0]));
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_userTodo, "");
         // 发邮件需要 逐个
         cWorkItem wi1 = null;
         for (int j = 0; j < wis.Count; j++)
         {
             wi1 = wis.Item(j);
-            ra1.vs[RulePubFunc.cst_SysVar_userTodo] = wi1.hgy;
+            ra1.ajo[RulePubFunc.cst_SysVar_userTodo] = wi1.hgy;
             // users is passed as null, so every item reloads its own handlers from the database.
             _CreateWi_Notice(opUser, wft, ref wi1, kk, rcDesc, ra1, null);
         }
@@ -516,7 +516,7 @@ public partial class cProcInstRepo : BOSet1
         string rc = "";
 
         // Reset before the loop so names are gathered fresh for this set of items.
-        _ResetUserNames();
+        ResetNoticeBuffer();
         for (int k = 0; k < uid.Length; k++)
         {
             if ((k == 0 && !isFirstNode) || wft.IfReadOnly)
@@ -629,7 +629,7 @@ public partial class cProcInstRepo : BOSet1
                     break;
                 }
 
-                _CanJoinOrNot(wft, uids, rcId, desc, wix.hha, ref inIds, ref inCases);
+                _FindPossibleSubOfJoint(wft, uids, rcId, desc, wix.hha, ref inIds, ref inCases);
                 if (!string.IsNullOrEmpty(inIds))
                 {
                     _CopyFmt(wft.RtId, inCases, rcId, uids, t1);
@@ -680,7 +680,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     void _CopyFmt(string rtId, string rcId, string fromRcId = "", string sha = "")
     {
-        ESRtTables ts = _GetRtTablesInRuleAgent(rtId);
+        ESRtTables ts = gyk(rtId);
         string sql1 = "";
         string sql2 = "";
         CLDBCommon.cESParams bop1 = new CLDBCommon.cESParams();
@@ -804,7 +804,7 @@ public partial class cProcInstRepo : BOSet1
 
         string inIds1 = "";
         string inCases = "";
-        _CanJoinOrNot(wft, uids, rcId, desc, find, ref inIds1, ref inCases);
+        _FindPossibleSubOfJoint(wft, uids, rcId, desc, find, ref inIds1, ref inCases);
         if (string.IsNullOrEmpty(inIds1))
             return "";
         _CopyFmt(wft.RtId, inCases, rcId, uids, t1);

@@ -177,7 +177,7 @@ public partial class cProcInstRepo : BOSet1
             task.Notices.hcf(CESEnum_wftNoticeType.done, ref subject, ref mailBody);
             string logInfo = ra.alv(mailBody, ResourceExternal.ErrMsg(35553, new string[] { task.TName }));
             string log = ra.alv(subject, ResourceExternal.ErrMsg(35554, new string[] { task.TName }));
-            this.gzk(wi.WiId, mailTo, log, logInfo, wi.RcId);
+            this._CreateWiEmail(wi.WiId, mailTo, log, logInfo, wi.RcId);
         }
     }
 
@@ -619,13 +619,13 @@ public partial class cProcInstRepo : BOSet1
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, cWorkItem.Desc);
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_CreBy, cWorkItem.CreByName);
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_DlDate, (cWorkItem.DlDate > new DateTime(1900, 1, 1)) ? cWorkItem.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.hgx);
+                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.hgy);
                 string text2 = "";
                 string text3 = "";
                 cWfTask.Notices.hcf(CESEnum_wftNoticeType.deadLine, ref text2, ref text3);
                 string mailBody = cRuleAgent.alv(text3, ResourceExternal.ErrMsg(35556, new string[] { cWfTask.TName }));
                 string log = cRuleAgent.alv(text2, ResourceExternal.ErrMsg(35557, new string[] { cWfTask.TName }));
-                this.gzk(cWorkItem.WiId, cWorkItem.MailTo, log, mailBody, cWorkItem.RcId);
+                this._CreateWiEmail(cWorkItem.WiId, cWorkItem.MailTo, log, mailBody, cWorkItem.RcId);
                 // The next reminder time is written only after the notice has been sent.
                 this.UpdateRemindTime(cWorkItem, cWfTask);
             }

@@ -22,7 +22,7 @@ using System.Web;
             RetSubWiIds = "";
             RetSubRcIds = "";
 
-            ESRtTables SRtTables = this._GetRtTableList(TmplTask.RtId);
+            ESRtTables SRtTables = this.gyk(TmplTask.RtId);
             ESRtTable MainRtTable = new ESRtTable();
             ESRtField TmpField = null;
             string FldList = "";
@@ -179,7 +179,7 @@ using System.Web;
             DBHelper.SetCol(ref _parObj, "rcId0", OldRcId, CLDBCommon.ESDataTypes.esString, false);
 
             string FldExpr = "";
-            ESRtTables SRtTables = this._GetRtTableList(RtIdList);
+            ESRtTables SRtTables = this.gyk(RtIdList);
             foreach (ESRtTable Rttb in SRtTables)
             {
                 // Only simple-format tables that already exist are copied field by field. Other
@@ -324,7 +324,7 @@ using System.Web;
                 WiIds = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdWiId, DealAccountNum).Split(',');
                 for (i = 0; i < DealAccountNum; i++)
                 {
-                    CurWi = this.OprEvtNewWiAndCase(OpOperator, WtBefTask, WiIds[i], WhichWfId, BefWiId, TargetUserName, "",
+                    CurWi = this._CreateWi(OpOperator, WtBefTask, WiIds[i], WhichWfId, BefWiId, TargetUserName, "",
                         DateTime.MinValue, DateTime.MinValue, "", false, "", false);
                     this.gxd.addWi(CurWi);
                 }
@@ -364,7 +364,7 @@ using System.Web;
                 DateTime RmdTime = DateTime.MinValue;
                 if (TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.nodl && TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.fldtime)
                 {
-                    _CalcDlDate(TmplTask, ref DlDate, ref RmdTime, fqwiid);
+                    CalcDeadline(TmplTask, ref DlDate, ref RmdTime, fqwiid);
                 }
                 // 是接入点任务
                 bool IfCopyInFastWi = (TmplTask.TType == CESEnum_wfTaskType.InTask || TmplTask.TType == CESEnum_wfTaskType.startTask);
@@ -382,7 +382,7 @@ using System.Web;
 
                 bool OnlyMainRtTable = IfCopyInFastWi;
                 // RtTable相关
-                ESRtTables SRtTables = this._GetRtTableList(WtBefTask.RtIdNew);
+                ESRtTables SRtTables = this.gyk(WtBefTask.RtIdNew);
                 ESRtTable WorkRtTable = null;
                 BOTable WorkBo = null;
                 BOTable WiBo = null;
@@ -519,7 +519,7 @@ using System.Web;
                             RepCase.State = CESEnum_caseState.normal;
                             RepCase.Desc = CaseDesc;
                             this.gxe.AddCase(ref RepCase, false);
-                            NewWi = this.OprEvtNewWiAndCase(OpOperator, TmplTask, wiId, WhichWfId, rcId, WiIds[SelfAccCond], DestTasks[SelfAccCond],
+                            NewWi = this._CreateWi(OpOperator, TmplTask, wiId, WhichWfId, rcId, WiIds[SelfAccCond], DestTasks[SelfAccCond],
                                 DlDate, RmdTime, CaseDesc, false, "", true);
                             WorkRtTable = SRtTables.ItemById(MainRtTableId);
                             WorkBo = BoCol[MainRtTableId];
@@ -546,7 +546,7 @@ using System.Web;
                                     {
                                         DlDate = DateTime.MinValue;
                                         RmdTime = DateTime.MinValue;
-                                        _CalcDlDate(TmplTask, ref DlDate, ref RmdTime, FQWDTableName);
+                                        CalcDeadline(TmplTask, ref DlDate, ref RmdTime, FQWDTableName);
                                         NewWi.DlDate = DlDate;
                                         NewWi.RmdTime = RmdTime;
                                     }
