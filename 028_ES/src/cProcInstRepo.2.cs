@@ -49,8 +49,8 @@ public partial class cProcInstRepo : BOSet1
         sub.SetFldValue("CheckoutByName", opUser.UserName, row);
         sub.SetFldValue("CheckoutBySesId", m_oConnState.loginInfo.sesId, row);
         sub.SetFldValue("State1", (int)CESEnum_wiState1.wiState_Normal, row);
-        sub.SetFldValue("IsFirst", (int)CESEnum_BoolState.CESEnum_BoolState_True, row);
-        sub.SetFldValue("AutoCommit", (int)CESEnum_BoolState.CESEnum_BoolState_False, row);
+        sub.SetFldValue("IsFirst", 1, row);
+        sub.SetFldValue("AutoCommit", 0, row);
 
         sub = SubTable("ES_WiTodo");
         sub.SetFldValue("WiId", pWiId, row);

@@ -898,7 +898,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 nextTask = nextWf.Tasks.ItemById(wfLink.TTId);
                 //如果要求自动流转且下一个任务仍是个自动任务
-                if (isAuto && nextTask.Auth.AuthType == CESEnum_wfTaskAuthType.auto)
+                if (isAuto && nextTask.Auth.AuthType == CESEnum_wfAuthType.InAuthScopes)
                     continue;
                 // A link without an expression always qualifies. Otherwise the rule agent decides,
                 // using the template, case and anchor type.

@@ -83,7 +83,7 @@ public partial class cProcInstRepo : BOSet1
         // Without a deadline limit, both dates stay DateTime.MinValue.
         DateTime dtDl = new DateTime();
         DateTime dtTl = new DateTime();
-        if (cwt.DLType.IfDeadLine != CESEnum_SelectionType.noLimit)
+        if (cwt.DLType.IfDeadLine != CESEnum_wfdlType.noDeadline)
         {
             CalcDeadline(cwt, ref dtDl, ref dtTl, val);
 

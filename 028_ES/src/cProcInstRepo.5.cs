@@ -139,7 +139,7 @@ public partial class cProcInstRepo : BOSet1
             _CreateWiImq(wi, rus, op);
             // When deadline reminders are on, a second queue entry is added whose send time is the
             // item's remind time, not now.
-            if (wft.DLType.IfRemind != CESEnum_flagWfTaskDL.flagNone)
+            if (wft.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
             {
                 _CreateWiImq(wi, rus, CESEnum_ImQSourceType.wfDeadLine);
             }
@@ -152,7 +152,7 @@ public partial class cProcInstRepo : BOSet1
             wft.Notices.hcf(CESEnum_wftNoticeType.wxAndding, ref smTxt, ref smTxt1);
             wi.RemindText = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35558, wft.TName));
             _CreateWiWxAndDing(wi, rus, op);
-            if (wft.DLType.IfRemind != CESEnum_flagWfTaskDL.flagNone)
+            if (wft.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
             {
                 _CreateWiWxAndDing(wi, rus, CESEnum_ImQSourceType.wfDeadLine);
             }
@@ -273,7 +273,7 @@ public partial class cProcInstRepo : BOSet1
                     bot1.SetFldValue("UserId", u1.Id, rowId);
                     bot1.SetFldValue("UserName", u1.Name, rowId);
                     bot1.SetFldValue("Pri", (int)CESEnum_flagNotice.flagSmsWi, rowId);
-                    bot1.SetFldValue("state", (int)CESEnum_smqState.smSending, rowId);
+                    bot1.SetFldValue("state", (int)CESEnum_SmState.smwait, rowId);
                     rowId++;
                 }
             }
@@ -363,9 +363,9 @@ public partial class cProcInstRepo : BOSet1
                 bot1.SetFldValue("SendTime", sendTime, rowId);   // 提前发送提醒
                 bot1.SetFldValue("SourceType", (int)op, rowId);
                 bot1.SetFldValue("SourceId", wi.WiId, rowId);
-                bot1.SetFldValue("State", (int)CESEnum_ImQState.eSending, rowId);
+                bot1.SetFldValue("State", (int)CESEnum_ImQSendState.notSend, rowId);
                 bot1.SetFldValue("ErrDesc", "", rowId);
-                bot1.SetFldValue("Target", CESEnum_ImQTarget.cePerson, rowId);
+                bot1.SetFldValue("Target", CESEnum_ImQTarget.client, rowId);
                 bot1.SetFldValue("FromDisp", wi.CreByName, rowId);
                 rowId++;
             }
@@ -414,9 +414,9 @@ public partial class cProcInstRepo : BOSet1
                 bot1.SetFldValue("SendTime", sendTime, rowId);// 提前发送提醒
                 bot1.SetFldValue("SourceType", (int)op, rowId);
                 bot1.SetFldValue("SourceId", wi.WiId, rowId);
-                bot1.SetFldValue("State", (int)CESEnum_ImQState.eSending, rowId);
+                bot1.SetFldValue("State", (int)CESEnum_ImQSendState.notSend, rowId);
                 bot1.SetFldValue("ErrDesc", "", rowId);
-                bot1.SetFldValue("Target", CESEnum_ImQTarget.ceDingAndWx, rowId);
+                bot1.SetFldValue("Target", CESEnum_ImQTarget.app, rowId);
                 bot1.SetFldValue("FromDisp", wi.CreByName, rowId);
                 rowId++;
             }

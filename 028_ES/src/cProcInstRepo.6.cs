@@ -372,7 +372,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     private void CalcDeadline(cWfTask task, ref DateTime dlDate, ref DateTime rmdTime, string keyId = "")
     {
-        if (task.DLType.IfDeadLine == CESEnum_wfdlType.@false)
+        if (task.DLType.IfDeadLine == CESEnum_wfdlType.noDeadline)
         {
             return;
         }
@@ -441,7 +441,7 @@ public partial class cProcInstRepo : BOSet1
 
         // The reminder is the deadline minus RmdNum units. For example, a 10:00 deadline with 2
         // hours gives 08:00. An unknown unit leaves rmdTime as passed in.
-        if (task.DLType.IfRemind != CESEnum_wfrmdManner.@false)
+        if (task.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
         {
             switch (task.DLType.RmdUnit)
             {

@@ -375,7 +375,7 @@ public class cWorkItemRepo :BOSet
         // year 1, is one such case.
         if (wi.DlDate.Year < (DateTime.Now.Year - 1))
         {
-            MainTable.SetFldNull("DlDate", recNo);
+            MainTable.SetFldValue("DlDate", null, recNo, false, null, Enum_FldValueState.isNull);
         }
         else
         {
@@ -407,7 +407,7 @@ public class cWorkItemRepo :BOSet
         }
         MainTable.SetFldValue("State1", wi.State1, recNo);
         if (wi.RmdTime.Year < (DateTime.Now.Year - 1))
-            MainTable.SetFldNull("RmdTime", recNo);
+            MainTable.SetFldValue("RmdTime", null, recNo, false, null, Enum_FldValueState.isNull);
         else
             MainTable.SetFldValue("RmdTime", wi.RmdTime, recNo);
         MainTable.SetFldValue("IsFirst", wi.First, recNo);
@@ -582,7 +582,7 @@ public class cWorkItemRepo :BOSet
                 // Placeholder, filled after simple-mode filtering below.
                 xE.SetAttribute("prevwiCount", "");
                 xE.SetAttribute("rcId", wi.RcId);
-                xE.SetAttribute("autoCommitTypeDesc", wi.autoCommitTypeDesc);
+                xE.SetAttribute("autoCommitTypeDesc", wi.AutoCommitDesc);
             }
             //-- 过滤简单模式.
             string[] strArr = null;
@@ -1274,14 +1274,14 @@ public class cWorkItemRepo :BOSet
                 MainTable.SetFldValue("RtnBy", m_oConnState.loginInfo.userId);
                 MainTable.SetFldValue("RtnByName", m_oConnState.loginInfo.userName);
             }
-            MainTable.SetFldValueCurrentTime("RtnTime");
+            MainTable.SetFldValueCurrentTime("RtnTime", 0);
             // A return always stores State1 as wiState_BackForLsterFill, replacing the saved state
             // set above for IsFirst 2.
             MainTable.SetFldValue("State1", (int)CESEnum_wiState1.wiState_BackForLsterFill);
             cols += ",RtnBy,RtnByName,RtnTime";
             Pubfunc.f_appItemToList("State1", ref cols);
         }
-        if (!this.MainTable.Update2DB("", cols))
+        if (!this.MainTable.Update2DB(-1, "", cols))
         {
             ThrowError(MainTable.ErrInfo);
         }
@@ -1319,7 +1319,7 @@ public class cWorkItemRepo :BOSet
             }
             if (jj >= 0)
             {
-                if (!bo.Update2DB("", "SubWiComp"))
+                if (!bo.Update2DB(-1, "", "SubWiComp"))
                 {
                     ThrowError(bo.ErrInfo);
                 }
@@ -1541,7 +1541,7 @@ public class cWorkItemRepo :BOSet
         MainTable.SetFldValue("ComByName", oper.UserName);
         MainTable.SetFldValue("ComBy_A", oper.AgentId);
         MainTable.SetFldValue("ComByName_A", oper.AgentName);
-        MainTable.SetFldValueCurrentTime("ComDate");
+        MainTable.SetFldValueCurrentTime("ComDate", 0);
         MainTable.SetFldValue("AutoCommit", (int)autoCommitType);
         MainTable.SetFldValue("CheckOutBy", 0);
         MainTable.SetFldValue("CheckOutByName", "");
@@ -2032,7 +2032,7 @@ public class cWorkItemRepo :BOSet
             bt.SetFldValue("WiId", wiId, wiId);
             bt.SetFldValue("UserId", userId, userId);
             bt.SetFldValue("HaveRead", 1);
-            if (!bt.Update2DB("WiId,UserId", "HaveRead"))
+            if (!bt.Update2DB(-1, "WiId,UserId", "HaveRead"))
             {
                 this.ThrowError(bt.ErrDescription);
             }
@@ -2426,7 +2426,7 @@ public class cWorkItemRepo :BOSet
         bt = SubTable("ES_RepCase");//加人立案信息，不过并不检查任务是否立案环节。
         bt.SetFilter("RcId", "", "<>");
         string ordStr = "CreDate "+(getFirst==0?"asc":"desc");
-        if (!this.GetList(true, false, false, false, ordStr,"WiId,RcId",false))
+        if (!this.GetList(true, false, ordStr, false, "WiId,RcId"))
         {
             return "";
         }

@@ -362,7 +362,7 @@ using System.Web;
 
                 DateTime DlDate = DateTime.MinValue;
                 DateTime RmdTime = DateTime.MinValue;
-                if (TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.nodl && TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.fldtime)
+                if (TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.noDeadline && TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.fldtime)
                 {
                     CalcDeadline(TmplTask, ref DlDate, ref RmdTime, fqwiid);
                 }

@@ -72,6 +72,7 @@ public class cWorkItem : BOItem, IComparable {
     internal bool delByProcess = false;
     public int SubWiNum = 0;
     public int SubWiComp = 0;
+    internal DateTime prevWiLstComDate = new DateTime();
     public CESEnum_wiState State;
     public CESEnum_wiState1 State1;
     public CESEnum_wiType WiType;
@@ -204,6 +205,16 @@ public class cWorkItem : BOItem, IComparable {
     internal bool IsMultiType {
         get {
             return (WiType == CESEnum_wiType.JointWi || WiType == CESEnum_wiType.MultiFillVWi);
+        }
+    }
+    internal int NextCount {
+        get {
+            return string.IsNullOrEmpty(nextWi) ? 0 : nextWi.Split(',').Length;
+        }
+    }
+    internal int prevCount {
+        get {
+            return string.IsNullOrEmpty(prevWi) ? 0 : prevWi.Split(',').Length;
         }
     }
     internal int CoWiCount {
