@@ -247,7 +247,7 @@ public partial class cProcInstRepo : BOSet1
 
             cWorkItemRepo repo = new cWorkItemRepo();
             repo.Connect(m_oConnState, "", "");
-            if (!repo.hht(rtId, ref stateSpec, ref startWiId, showSelf0))
+            if (!repo.getSchedule(rtId, ref stateSpec, ref startWiId, showSelf0))
             {
                 ThrowError(repo.ErrInfo);
             }
@@ -296,7 +296,7 @@ public partial class cProcInstRepo : BOSet1
     {
         cWorkItemRepo repo = new cWorkItemRepo();
         repo.Connect(st, "", "");
-        string wis = repo.hjd(rtId);
+        string wis = repo.getPiHisWi(rtId);
         if (string.IsNullOrEmpty(wis))
         {
             return;

@@ -244,7 +244,7 @@ public partial class cProcInstRepo : BOSet1
         bool ifSender = false, ifSInit = false, ifSCom = false;
 
 
-        task.Auth.hbx(ref ifSender, ref ifSInit, ref ifSCom);
+        task.Auth.isInHasCreator(ref ifSender, ref ifSInit, ref ifSCom);
 
         BOTable sftt = null;
         int rolingId = 0, rolingDeptId = 0, rolingOrgId = 0;
@@ -670,7 +670,7 @@ public partial class cProcInstRepo : BOSet1
                     Pubfunc.f_mergeSet(rScope, ref coSectStr, ',');
                     break;
                 case 1://关联上级
-                    result = eu.efa(rScope);
+                    result = eu.GetHighLevels(rScope);
                     Pubfunc.f_mergeSet(result, ref coSectStr, ',');
                     break;
                 case 2://关联同级
@@ -679,7 +679,7 @@ public partial class cProcInstRepo : BOSet1
                     break;
                 case 3:
                     // This case writes into coSectStr itself instead of merging a returned list.
-                    eu.eey(rScope, ref coSectStr);
+                    eu.CheckHighLevel(rScope, ref coSectStr);
                     break;
                 default:
                     break;

@@ -25,7 +25,7 @@ public partial class cProcInstRepo : BOSet1
         {
             ESUserRepo rep1 = new ESUserRepo();
             rep1.Connect(m_oDba);
-            rus = rep1.efb(wi.hgy);
+            rus = rep1.GetUserInfos(wi.hgy);
             if (rus == null)
                 ThrowError(rep1.ErrInfo);
         }
@@ -147,7 +147,7 @@ public partial class cProcInstRepo : BOSet1
 
         // Besides the flag and template, this channel also needs the check on the right of the
         // condition to pass.
-        if (wft.IfSendWxAndDing && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.wxAndding) && 这里调用是否存在访问阿里RTX的DLL())
+        if (wft.IfSendWxAndDing && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.wxAndding) && HasImApp())
         {
             wft.Notices.hcf(CESEnum_wftNoticeType.wxAndding, ref smTxt, ref smTxt1);
             wi.RemindText = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35558, wft.TName));
@@ -218,7 +218,7 @@ public partial class cProcInstRepo : BOSet1
 
         ESUserRepo rep1 = new ESUserRepo();
         rep1.Connect(m_oDba);
-        ESUsers rus = rep1.efb(sids);
+        ESUsers rus = rep1.GetUserInfos(sids);
         if (rus == null)
             ThrowError(rep1.ErrInfo);
         if (rus.Count == 0)

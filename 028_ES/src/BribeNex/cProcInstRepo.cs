@@ -735,7 +735,7 @@ using System.Web;
 			ESRtField AtlField = null;
 			List<int> SrcFldIdList = new List<int>();
 			
-			SrcFldIdList = WfTask.DataTrans.GetSrcFldIds(RtTable.Id);
+			SrcFldIdList = WfTask.DataTrans.getFlds_rt_for_CurForm(RtTable.Id);
 			// A non-simple table with no mapped source fields gets no row at all. A simple table
 			// still receives auto numbers and system columns.
 			if (SrcFldIdList.Count == 0 && RtTable.Style != CESEnum_TabStyle.simple)
@@ -918,7 +918,7 @@ using System.Web;
 			int curRow = BoTable.RecordNum;
 			List<int> SrcFldIdList = new List<int>();
 			
-			SrcFldIdList = WfTask.DataTrans.GetSrcFldIds(RtTable.Id);
+			SrcFldIdList = WfTask.DataTrans.getFlds_rt_for_CurForm(RtTable.Id);
 			if (SrcFldIdList.Count == 0 && RtTable.Style != CESEnum_TabStyle.simple)
 			{
 			    return;
@@ -946,7 +946,7 @@ using System.Web;
             string Prompt = Wi.SavePrompt;
             if (Prompt.IndexOf("{vLastMask}") >= 0)
             {
-                Prompt = Prompt.Replace("{vLastMask}", this.gxd.GetLastTaskName(Wi.WiId));
+                Prompt = Prompt.Replace("{vLastMask}", this.gxd.getPrevTaskName(Wi.WiId));
             }
             if (Prompt.IndexOf("{vCurMask}") >= 0)
             {
