@@ -768,7 +768,7 @@ public partial class cProcInstRepo : BOSet1
         // hgv and are complete drop back to Wait.
         if (bo.hon)
         {
-            gxd.hif(bo);
+            gxd.deleteVirtualWi(bo);
             foreach (cWorkItem bo2 in pBOs)
             {
                 if (!bo2.hom && bo2.IfReadOnly)
@@ -802,7 +802,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     bo1 = pBOs.Item(realInWis[i]);
                     Pubfunc.f_removeItemFromList(wiId, ref bo1.hgu, ",");
-                    gxd.hif(bo1);
+                    gxd.deleteVirtualWi(bo1);
                 }
             }
             foreach (cWorkItem bo2 in pBOs)
@@ -941,7 +941,7 @@ public partial class cProcInstRepo : BOSet1
 
             // 把要删除的节点从引用表中删除
 
-            gxd.hig(pWorkItem.PiId);
+            gxd.deleteUnusedVCharRoutItem(pWorkItem.PiId);
             // The First value decides which cleanup applies: 0 takes the gyi/gyj/gym path, any
             // other value takes the gyn/gyo path.
             if (pWorkItem.First == 0)
@@ -960,7 +960,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     backWi1 = pBOs.Item(arrRealBackWis[i]);
                     Pubfunc.f_removeItemFromList(pWorkItem.WiId, ref backWi1.hgu, ",");
-                    gxd.hif(backWi1);
+                    gxd.deleteVirtualWi(backWi1);
                 }
             }
 

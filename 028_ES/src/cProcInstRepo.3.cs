@@ -551,7 +551,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 }
             }
         }
-        bool needRecolor = gyd(prevWiId, ref workItems);
+        bool needRecolor = CanUndo(prevWiId, ref workItems);
         //需要重新着色
         if (needRecolor)
         {
