@@ -307,7 +307,7 @@ public partial class cProcInstRepo : BOSet1
         cWfLinks links = new cWfLinks();
         cWorkflowRepo wfs = new cWorkflowRepo();
         wfs.Connect(st, "", "");
-        wfs.hgq(ref tasks, ref links, pPId);
+        wfs.GetTasksAndLinks(ref tasks, ref links, pPId);
         // The order matters. Transfer and in-task links are joined first, then template links are
         // added, and RemoveEventTasks comes last because it reads the completed Prev/Next lists.
         LinkTransTasks(ref tasks);

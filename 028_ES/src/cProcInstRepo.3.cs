@@ -20,7 +20,7 @@ public partial class cProcInstRepo : BOSet1
         wfRepo.Connect(m_oDba);
         // The task's cleared field ids, as a comma list, are applied both to the copy into the
         // final tables and to the case record.
-        string clearFieldIds = wfRepo.hgc(workItem.TId);
+        string clearFieldIds = wfRepo.GetClearFldIds(workItem.TId);
         string dataWiId = "";
         {
             cRepCaseRepo rcRepo;
@@ -178,7 +178,7 @@ public partial class cProcInstRepo : BOSet1
         ESRtTables rtTables = gyk(rtId);
         cWorkflowRepo wfRepo = new cWorkflowRepo();
         wfRepo.Connect(m_oDba);
-        string clearFieldIds = wfRepo.hgc(taskId);
+        string clearFieldIds = wfRepo.GetClearFldIds(taskId);
         if (string.IsNullOrEmpty(clearFieldIds))
             return;
         string setList, sql;
@@ -870,7 +870,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     {
         cWorkflowRepo wfRp = new cWorkflowRepo();
         wfRp.Connect(m_oDba2Local);
-        nextWf = wfRp.hgb(a_rtId, a_curTaskId);
+        nextWf = wfRp.getTaskNextWf(a_rtId, a_curTaskId);
         if (nextWf == null)
             ThrowError(wfRp.ErrInfo);
         nextTaskIds = gyz(anchorTaskType, a_rtId, a_curRcId, a_curTaskId, nextWf, isAuto);

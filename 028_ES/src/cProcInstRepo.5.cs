@@ -774,7 +774,7 @@ public partial class cProcInstRepo : BOSet1
         cWorkflowRepo opWf = new cWorkflowRepo();
         opWf.Connect(m_oDba2Local);
 
-        opWf.hgd(wft.TId, ref inIds);
+        opWf.GetInTaskIds(wft.TId, ref inIds);
         if (string.IsNullOrEmpty(inIds))
             return "";
 

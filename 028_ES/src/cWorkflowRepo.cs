@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using CLDBCommon;
 
 /// <summary>
@@ -242,6 +243,154 @@ public class cWorkflowRepo : BOSet1
         else if (!m_oDba.UpdateTable("ES_WfTask", vals, where))
             ThrowError(m_oDba.errDescription);
         t.TId_0 = t.TId;
+    }
+
+    /// <summary>
+    /// The tasks of process pId and its routes (ES_WfLink).
+    /// </summary>
+    internal void GetTasksAndLinks(ref cWfTasks tasks, ref cWfLinks links, int pId)
+    {
+        cESParams where = new cESParams();
+        where.SetInt(0, "PId", pId);
+        tasks = ReadTasks(where);
+        links = ReadLinks(where, tasks);
+    }
+
+    /// <summary>
+    /// The routes leaving task tId and the tasks they lead to; an empty workflow when tId has no route.
+    /// </summary>
+    public cWorkflow getTaskNextWf(string rtId, int tId)
+    {
+        cWorkflow wf = new cWorkflow();
+        cESParams where = new cESParams();
+        where.SetInt(0, "TId", tId);
+        cWfTasks tasks = GetTasksByTids(tId.ToString());
+        foreach (cWfLink link in ReadLinks(where, tasks))
+        {
+            cWfTask next = GetOneTask(link.TTId);
+            if (next == null)
+                continue;
+            link.ToTaskName = next.TName;
+            if (!wf.Tasks.ContainsId(next.TId))
+                wf.AddTask(next);
+            wf.AddRoute(link);
+        }
+        ClearErr();
+        return wf;
+    }
+
+    /// <summary>
+    /// The ids of the tasks whose routes lead into task tId, as a comma list.
+    /// </summary>
+    internal void GetInTaskIds(int tId, ref string inIds)
+    {
+        cESParams where = new cESParams();
+        where.SetInt(0, "TtId", tId);
+        IESRecordset rs = m_oDba.SelectTable("ES_WfLink", "TId", where, "TId");
+        while (rs != null && !rs.eof)
+        {
+            Pubfunc.f_appItemToList(rs.get_fieldsInt("TId").ToString(), ref inIds, ",");
+            rs.MoveNext();
+        }
+    }
+
+    /// <summary>
+    /// The paths that reach the joint task tId from its branch point (the nearest earlier task with more than
+    /// one route out), each as a comma list of task ids that ends with tId. False when there is none.
+    /// </summary>
+    public bool getPrevJointBranchTask(int tId, ref List<string> branchPaths)
+    {
+        CollectBranchPaths(tId, tId.ToString(), branchPaths);
+        return branchPaths.Count > 0;
+    }
+
+    private void CollectBranchPaths(int tId, string path, List<string> branchPaths)
+    {
+        string inIds = "";
+        GetInTaskIds(tId, ref inIds);
+        foreach (string id in inIds.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+        {
+            if (Pubfunc.f_itemExists(id, path, ","))
+                continue;
+            cESParams where = new cESParams();
+            where.SetInt(0, "TId", int.Parse(id));
+            IESRecordset rs = m_oDba.SelectTable("ES_WfLink", "TtId", where);
+            if (rs != null && rs.rowCount > 1)
+                branchPaths.Add(id + "," + path);
+            else
+                CollectBranchPaths(int.Parse(id), id + "," + path, branchPaths);
+        }
+    }
+
+    /// <summary>
+    /// The fields that task tId clears when its work item is sent back (ES_WftFld.ClearAtBack), as a comma list.
+    /// </summary>
+    internal string GetClearFldIds(int tId)
+    {
+        string ids = "";
+        cWftFlds flds = new cWftFlds();
+        InitWftFlds("", tId, ref flds);
+        foreach (CESType_wftFld fld in flds)
+        {
+            if (fld.ClearAtBack)
+                Pubfunc.f_appItemToList(fld.RtfId.ToString(), ref ids, ",");
+        }
+        return ids;
+    }
+
+    /// <summary>
+    /// The field settings of task tId (ES_WftFld).
+    /// </summary>
+    public void InitWftFlds(string rtId, int tId, ref cWftFlds flds)
+    {
+        if (flds == null)
+            flds = new cWftFlds();
+        cESParams where = new cESParams();
+        where.SetInt(0, "TId", tId);
+        IESRecordset rs = m_oDba.SelectTable("ES_WftFld", "RtfId,Editable,Hidden,ClearAtBack,DelData,AutoCommitData", where, "RtfId");
+        while (rs != null && !rs.eof)
+        {
+            CESType_wftFld fld = new CESType_wftFld();
+            fld.RtfId = rs.get_fieldsInt("RtfId");
+            fld.Editable = rs.get_fieldsInt("Editable") != 0;
+            fld.Hidden = rs.get_fieldsInt("Hidden") != 0;
+            fld.ClearAtBack = rs.get_fieldsInt("ClearAtBack") != 0;
+            fld.DelData = rs.get_fieldsInt("DelData") != 0;
+            fld.AutoCommitData = rs.get_fieldsText("AutoCommitData");
+            flds.Add(fld);
+            rs.MoveNext();
+        }
+    }
+
+    private cWfLinks ReadLinks(cESParams where, cWfTasks tasks)
+    {
+        cWfLinks links = new cWfLinks();
+        IESRecordset rs = m_oDba.SelectTable("ES_WfLink", "PId,RouteId,TId,TtId,ShapeName,HasExp,ExpDesc,ExpSpec,JointType,JointNum,JointNumType,LinkDesc", where, "RouteId");
+        while (rs != null && !rs.eof)
+        {
+            cWfLink link = new cWfLink();
+            link.PId = rs.get_fieldsInt("PId");
+            link.RouteId = rs.get_fieldsInt("RouteId");
+            link.RouteId_0 = link.RouteId;
+            link.TId = rs.get_fieldsInt("TId");
+            link.TTId = rs.get_fieldsInt("TtId");
+            link.ShapeName = rs.get_fieldsText("ShapeName");
+            link.HasExp = rs.get_fieldsInt("HasExp") != 0;
+            link.ExpDesc = rs.get_fieldsText("ExpDesc");
+            link.ExpSpec = rs.get_fieldsText("ExpSpec");
+            link.JointType = (CESEnum_wfJointType)rs.get_fieldsInt("JointType");
+            link.JointNum = rs.get_fieldsInt("JointNum");
+            link.JointNumType = (CESEnum_wfJointNumType)rs.get_fieldsInt("JointNumType");
+            link.LinkDesc = rs.get_fieldsText("LinkDesc");
+            link.Exist = true;
+            if (tasks.ContainsId(link.TId))
+                link.FromTaskName = tasks.ItemById(link.TId).TName;
+            if (tasks.ContainsId(link.TTId))
+                link.ToTaskName = tasks.ItemById(link.TTId).TName;
+            links.Add(link);
+            rs.MoveNext();
+        }
+        return links;
     }
 
     private cWorkflow ReadWorkflow(cESParams where, bool withDeleted)
