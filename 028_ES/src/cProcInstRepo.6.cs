@@ -10,15 +10,15 @@ using CLDBCommon;
 
 public partial class cProcInstRepo : BOSet1
 {
-    private class TaskInfo
+    private class fqwdHelper
     {
-        public int Id;
-        public string Text1 = "";
-        public string Text2 = "";
-        public string Text3 = "";
-        public string Text4 = "";
-        public string Text5 = "";
-        public TaskInfo()
+        public int TId;
+        public string TableName = "";
+        public string WiId = "";
+        public string RcId = "";
+        public string Operator = "";
+        public string Tag = "";
+        public fqwdHelper()
         {
         }
     }

@@ -295,6 +295,21 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The transfer task whose route leads into task tId (the entry point of a transfer); null when there is none.
+    /// </summary>
+    public cWfTask GetInTransTask(int tId)
+    {
+        string inIds = "";
+        GetInTaskIds(tId, ref inIds);
+        foreach (cWfTask t in GetTasksByTids(inIds))
+        {
+            if (t.TType == CESEnum_wfTaskType.transTask)
+                return t;
+        }
+        return null;
+    }
+
+    /// <summary>
     /// The paths that reach the joint task tId from its branch point (the nearest earlier task with more than
     /// one route out), each as a comma list of task ids that ends with tId. False when there is none.
     /// </summary>

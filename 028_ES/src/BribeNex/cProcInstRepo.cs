@@ -339,12 +339,12 @@ using System.Web;
                 CLDBCommon.cESParams parObj = new CLDBCommon.cESParams();
                 if (ExistInDesc == true)
                 {
-                    sql = WtBefTask.DataTrans.GetSql(BefWiId);
+                    sql = WtBefTask.DataTrans.GenSqlToGetCopyData_Simple(BefWiId);
                     rs = m_oDba2Server.ExecQuery(sql, parObj, null);
                 }
                 else
                 {
-                    sql = WtBefTask.DataTrans.GetLocalSql(fqwiid);
+                    sql = WtBefTask.DataTrans.GenSqlToGetCopyData_Complex(fqwiid);
                     rs = m_oDba2Local.ExecQuery(sql, parObj, null);
                 }
                 if (rs.eof)
@@ -392,7 +392,7 @@ using System.Web;
                 int MainRtTableId = 0;
                 // The key fields group the source records. Consecutive rows with the same key
                 // belong to one case.
-                string FldKeys = WtBefTask.DataTrans.GetKeyFlds(ref MainRtTableId);
+                string FldKeys = WtBefTask.DataTrans.GenSqlToApplyTranData(ref MainRtTableId);
                 string OldKeys = "", CurKeys = "", rcId = "", wiId = "";
                 string rcIdList = "", wiIdList = "";
                 string AllRcIds = "", AllWiIds = "";
@@ -401,7 +401,7 @@ using System.Web;
                 int CaseNum = 0;
                 string[] rcids = null;
                 string[] cids = null;
-                List<int> tempRttList = WtBefTask.DataTrans.RtTableIds;
+                List<int> tempRttList = WtBefTask.DataTrans.GetAllDistinctRttIdTos;
                 Dictionary<int, BOTable> BoCol = new Dictionary<int, BOTable>();
                 Dictionary<int, BOTable> WiBoCol = new Dictionary<int, BOTable>();
                 Dictionary<int, BOTable> mainBoCol = new Dictionary<int, BOTable>();
@@ -687,14 +687,14 @@ using System.Web;
                 cWfTask SubTask = null;
                 foreach (fqwdHelper fqwh in FQWDHelper.Values)
                 {
-                    sSubTIds = this._GetNextJointTaskIds(fqwh.TableName, WtBefTask.RtIdNew, fqwh.RcId, fqwh.TId, Wf, false);
+                    sSubTIds = this.gyz(fqwh.TableName, WtBefTask.RtIdNew, fqwh.RcId, fqwh.TId, Wf, false);
                     if (string.IsNullOrEmpty(sSubTIds) == false)
                     {
                         aSubTIds = sSubTIds.Split(',');
                         CreateJointResById = true;
                         for (i = 0; i < aSubTIds.Length; i++)
                         {
-                            wiId = this._OprEvtNewWiOfTask(OpOperator, fqwh.RcId, fqwh.WiId, WhichWfId, int.Parse(aSubTIds[i]), Wf,
+                            wiId = this.createWorkItem4Task(OpOperator, fqwh.RcId, fqwh.WiId, WhichWfId, int.Parse(aSubTIds[i]), Wf,
                                 fqwh.TableName, fqwh.Operator, fqwh.Tag, TmplTask, !CreateJointResById);
                             SubTask = Wf.Tasks.ItemById(int.Parse(aSubTIds[i]));
                             if (SubTask.TType == CESEnum_wfTaskType.startTask || SubTask.TType == CESEnum_wfTaskType.normalTask)
