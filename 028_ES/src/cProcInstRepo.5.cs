@@ -632,7 +632,7 @@ public partial class cProcInstRepo : BOSet1
                 _FindPossibleSubOfJoint(wft, uids, rcId, desc, wix.hha, ref inIds, ref inCases);
                 if (!string.IsNullOrEmpty(inIds))
                 {
-                    _CopyFmt(wft.RtId, inCases, rcId, uids, t1);
+                    _CopyFmt(wft.RtId, inCases, rcId, uids);
                     dest = wix;
                     find = true;
                     break;
@@ -807,7 +807,7 @@ public partial class cProcInstRepo : BOSet1
         _FindPossibleSubOfJoint(wft, uids, rcId, desc, find, ref inIds1, ref inCases);
         if (string.IsNullOrEmpty(inIds1))
             return "";
-        _CopyFmt(wft.RtId, inCases, rcId, uids, t1);
+        _CopyFmt(wft.RtId, inCases, rcId, uids);
         return inIds1;
     }
 }
