@@ -725,19 +725,19 @@ public partial class cProcInstRepo : BOSet1
     private void UndoRelated(string wiId, ref cWorkItems pBOs, ref string pFinExecWis, ref string pFinExecRcs)
     {
         // Re-entry guard: an item already listed in pFinExecWis is skipped, which also stops
-        // endless recursion when hgv lists refer back to each other.
+        // endless recursion when nextWi lists refer back to each other.
         if (Pubfunc.f_itemExists(wiId, pFinExecWis, ","))
         {
             return;
         }
-        // pBOs must contain wiId, and every id in its hgv list, for Item to find them.
+        // pBOs must contain wiId, and every id in its nextWi list, for Item to find them.
         cWorkItem bo = pBOs.Item(wiId);
         string realBackWis = "";
         string[] realInWis = null;
         cWorkItem bo1 = null;
-        if (!string.IsNullOrEmpty(bo.hgv))
+        if (!string.IsNullOrEmpty(bo.nextWi))
         {
-            string[] arrInIds = bo.hgv.Split(',');
+            string[] arrInIds = bo.nextWi.Split(',');
             for (int i = 0; i < arrInIds.Length; i++)
             {
                 bo1 = pBOs.Item(arrInIds[i]);
@@ -765,7 +765,7 @@ public partial class cProcInstRepo : BOSet1
             }
         }
         // When hon is set the item is saved rather than deleted. Read-only items that list it in
-        // hgv and are complete drop back to Wait.
+        // nextWi and are complete drop back to Wait.
         if (bo.hon)
         {
             gxd.deleteVirtualWi(bo);
@@ -773,7 +773,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 if (!bo2.hom && bo2.IfReadOnly)
                 {
-                    if (Pubfunc.f_itemExists(wiId, bo2.hgv, ",") && bo2.State == CESEnum_wiState.wiState_Com)
+                    if (Pubfunc.f_itemExists(wiId, bo2.nextWi, ",") && bo2.State == CESEnum_wiState.wiState_Com)
                     {
                         bo2.State = CESEnum_wiState.wiState_Wait;
                     }
@@ -801,7 +801,7 @@ public partial class cProcInstRepo : BOSet1
                 for (int i = 0; i < realInWis.Length; i++)
                 {
                     bo1 = pBOs.Item(realInWis[i]);
-                    Pubfunc.f_removeItemFromList(wiId, ref bo1.hgu, ",");
+                    Pubfunc.f_removeItemFromList(wiId, ref bo1.prevWi, ",");
                     gxd.deleteVirtualWi(bo1);
                 }
             }
@@ -809,7 +809,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 if (bo2.hom || !bo2.hom && bo2.IfReadOnly)
                 {
-                    if (Pubfunc.f_itemExists(wiId, bo2.hgv, ",") && bo2.State == CESEnum_wiState.wiState_Com)
+                    if (Pubfunc.f_itemExists(wiId, bo2.nextWi, ",") && bo2.State == CESEnum_wiState.wiState_Com)
                     {
                         bo2.State = CESEnum_wiState.wiState_Wait;
                     }
@@ -823,11 +823,11 @@ public partial class cProcInstRepo : BOSet1
                 Pubfunc.f_appItemToList(bo.RcId, ref pFinExecRcs, ",");
             }
             // The item leaves pBOs only after all its references have been processed. Its id is
-            // then removed from every remaining hgv list so later passes no longer see it.
+            // then removed from every remaining nextWi list so later passes no longer see it.
             pBOs.Remove(wiId);
             foreach (cWorkItem bo2 in pBOs)
             {
-                Pubfunc.f_removeItemFromList(wiId, ref bo2.hgv, ",");
+                Pubfunc.f_removeItemFromList(wiId, ref bo2.nextWi, ",");
             }
         }
 
@@ -838,16 +838,16 @@ public partial class cProcInstRepo : BOSet1
      */
     private bool CanDelete(cWorkItem pWorkItem, cWorkItems pWorkItems, ref string pErrDesc)
     {
-        // Items with hon set may only go once every related item listed in hgu that is present in
+        // Items with hon set may only go once every related item listed in prevWi that is present in
         // pWorkItems has reached Com. Ids that are absent are ignored.
         if (pWorkItem.hon)
         {
-            if (string.IsNullOrEmpty(pWorkItem.hgu))
+            if (string.IsNullOrEmpty(pWorkItem.prevWi))
             {
                 return true;
             }
 
-            string[] arrRelIds = pWorkItem.hgu.Split(',');
+            string[] arrRelIds = pWorkItem.prevWi.Split(',');
             cWorkItem bo = null;
             for (int i = 0; i < arrRelIds.Length; i++)
             {
@@ -905,7 +905,7 @@ public partial class cProcInstRepo : BOSet1
             List<string> arrWis = new List<string>(); // 要删除的节点
             foreach (cWorkItem bo in pBOs)
             {
-                if (Pubfunc.f_itemExists(pWorkItem.WiId, bo.hgu, ","))
+                if (Pubfunc.f_itemExists(pWorkItem.WiId, bo.prevWi, ","))
                 {
                     arrWis.Add(bo.WiId);
                 }
@@ -950,7 +950,7 @@ public partial class cProcInstRepo : BOSet1
             }
             gxd.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
 
-            // Items collected in realBackWis still list pWorkItem in hgu. The id is stripped from
+            // Items collected in realBackWis still list pWorkItem in prevWi. The id is stripped from
             // each of them here, and each is then saved through hif.
             if (!string.IsNullOrEmpty(realBackWis))
             {
@@ -959,7 +959,7 @@ public partial class cProcInstRepo : BOSet1
                 for (int i = 0; i < arrRealBackWis.Length; i++)
                 {
                     backWi1 = pBOs.Item(arrRealBackWis[i]);
-                    Pubfunc.f_removeItemFromList(pWorkItem.WiId, ref backWi1.hgu, ",");
+                    Pubfunc.f_removeItemFromList(pWorkItem.WiId, ref backWi1.prevWi, ",");
                     gxd.deleteVirtualWi(backWi1);
                 }
             }

@@ -740,7 +740,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 cWorkflowRepo wfRepo = new cWorkflowRepo();
                 wfRepo.Connect(st);
                 cWfTask tsk = wfRepo.GetOneTask(autoTaskId);
-                w.hgy = oper.UserId.ToString();
+                w.toId = oper.UserId.ToString();
                 w.CreByName = oper.UserName;
 
                 w.TName = tsk.TName;

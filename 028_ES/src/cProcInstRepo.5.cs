@@ -18,20 +18,20 @@ public partial class cProcInstRepo : BOSet1
         
         // 工作项生成时，还要发通知
         ESUsers rus = users;
-        // With no preloaded user set, the handlers named in wi.hgy are loaded from the database
+        // With no preloaded user set, the handlers named in wi.toId are loaded from the database
         // and a null result is raised as an error; otherwise handlers are picked from the given
         // set by id and ids not in it are skipped.
         if (users == null)
         {
             ESUserRepo rep1 = new ESUserRepo();
             rep1.Connect(m_oDba);
-            rus = rep1.GetUserInfos(wi.hgy);
+            rus = rep1.GetUserInfos(wi.toId);
             if (rus == null)
                 ThrowError(rep1.ErrInfo);
         }
         else
         {
-            int[] uids = Pubfunc.ToIntArray(wi.hgy, ',');
+            int[] uids = Pubfunc.ToIntArray(wi.toId, ',');
             ESUser ru = null;
             foreach (int i in uids)
             {
@@ -213,7 +213,7 @@ public partial class cProcInstRepo : BOSet1
         {
             // f_mergeSet builds a union of the ids, so a handler shared by several items is looked
             // up once.
-            Pubfunc.f_mergeSet(wix.hgy, ref sids, ',');
+            Pubfunc.f_mergeSet(wix.toId, ref sids, ',');
         }
 
         ESUserRepo rep1 = new ESUserRepo();
@@ -239,7 +239,7 @@ public partial class cProcInstRepo : BOSet1
         for (int j = 0; j < wis.Count; j++)
         {
             wi1 = wis.Item(j);
-            ra1.ajo[RulePubFunc.cst_SysVar_userTodo] = wi1.hgy;
+            ra1.ajo[RulePubFunc.cst_SysVar_userTodo] = wi1.toId;
             // users is passed as null, so every item reloads its own handlers from the database.
             _CreateWi_Notice(opUser, wft, ref wi1, kk, rcDesc, ra1, null);
         }
@@ -448,11 +448,11 @@ public partial class cProcInstRepo : BOSet1
         wi.TId = wft.TId;
         wi.TName = wft.TName;
         wi.PiId = piId;
-        wi.hgu = sids;
-        wi.hgy = desc;
+        wi.prevWi = sids;
+        wi.toId = desc;
         wi.hha = afid;
         // Transfer and in-task items are created already complete by the operator and have no
-        // pending handler, so hgy is cleared.
+        // pending handler, so toId is cleared.
         if(wft.TType == CESEnum_wfTaskType.transTask || wft.TType == CESEnum_wfTaskType.InTask)
         {
             wi.State = CESEnum_wiState.wiState_Com;
@@ -460,7 +460,7 @@ public partial class cProcInstRepo : BOSet1
             wi.ComByName = opUser.UserName;
             wi.ComBy_A = opUser.AgentId;
             wi.ComByName_A = opUser.AgentName;
-            wi.hgy = "";
+            wi.toId = "";
         }
         wi.First = first ? 1 : 0;
         wi.WiType = CESEnum_wiType.NormalWi;
@@ -529,7 +529,7 @@ public partial class cProcInstRepo : BOSet1
                 _CopyCase(rcid, wft.RtId, desc, rc, rcDesc);
                 _CopyFmt(wft.RtId, rc, rcid, kk);
             }
-            // The handler uid[k] goes into the desc slot, so each item's hgy holds exactly one
+            // The handler uid[k] goes into the desc slot, so each item's toId holds exactly one
             // handler.
             wi = _CreateWi(opUser, wft, ids[k], piId, rc, desc, uid[k], dlDate, rmdTime, rcDesc, false, "", false);
             wis.Add(wi.WiId, wi, 0);
@@ -552,7 +552,7 @@ public partial class cProcInstRepo : BOSet1
 
     /// <summary>
     /// Variant where all handlers share one record, and an extra summary item lists all created
-    /// item ids in hgu and hha.
+    /// item ids in prevWi and hha.
     /// </summary>
     string _CreateWis(cWfTask wft, CESType_Operator opUser, string uids, string piId, string desc, string rcid, string kk = "", string rcDesc = "", DateTime dlDate = default(DateTime), DateTime rmdTime = default(DateTime))
     {

@@ -619,7 +619,7 @@ public partial class cProcInstRepo : BOSet1
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, cWorkItem.Desc);
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_CreBy, cWorkItem.CreByName);
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_DlDate, (cWorkItem.DlDate > new DateTime(1900, 1, 1)) ? cWorkItem.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.hgy);
+                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.toId);
                 string text2 = "";
                 string text3 = "";
                 cWfTask.Notices.hcf(CESEnum_wftNoticeType.deadLine, ref text2, ref text3);
