@@ -450,7 +450,7 @@ public partial class cProcInstRepo : BOSet1
         wi.PiId = piId;
         wi.prevWi = sids;
         wi.toId = desc;
-        wi.hha = afid;
+        wi.subWi = afid;
         // Transfer and in-task items are created already complete by the operator and have no
         // pending handler, so toId is cleared.
         if(wft.TType == CESEnum_wfTaskType.transTask || wft.TType == CESEnum_wfTaskType.InTask)
@@ -552,7 +552,7 @@ public partial class cProcInstRepo : BOSet1
 
     /// <summary>
     /// Variant where all handlers share one record, and an extra summary item lists all created
-    /// item ids in prevWi and hha.
+    /// item ids in prevWi and subWi.
     /// </summary>
     string _CreateWis(cWfTask wft, CESType_Operator opUser, string uids, string piId, string desc, string rcid, string kk = "", string rcDesc = "", DateTime dlDate = default(DateTime), DateTime rmdTime = default(DateTime))
     {
@@ -622,14 +622,14 @@ public partial class cProcInstRepo : BOSet1
             {
                 // A handler already listed on the joint item joins it directly without checking
                 // data conditions.
-                if (Pubfunc.f_itemExists(uids, wix.hha, ","))
+                if (Pubfunc.f_itemExists(uids, wix.subWi, ","))
                 {
                     find = true;
                     dest = wix;
                     break;
                 }
 
-                _FindPossibleSubOfJoint(wft, uids, rcId, desc, wix.hha, ref inIds, ref inCases);
+                _FindPossibleSubOfJoint(wft, uids, rcId, desc, wix.subWi, ref inIds, ref inCases);
                 if (!string.IsNullOrEmpty(inIds))
                 {
                     _CopyFmt(wft.RtId, inCases, rcId, uids);
@@ -652,7 +652,7 @@ public partial class cProcInstRepo : BOSet1
             wiid = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdWiId, 1);
             // 这里要生成汇合的审批信息， 当是新生成的情况下
             dest = _CreateWi(op, wft, wiid, wfPath, rcId, uids1, "", default(System.DateTime), default(System.DateTime), "", false, "",false);
-            dest.hha = uids1;
+            dest.subWi = uids1;
             
             // The item is saved first and then kept in memory, so later branches in the same run
             // find it without a query.
@@ -663,7 +663,7 @@ public partial class cProcInstRepo : BOSet1
         {
             wiid = dest.WiId;
             // 增加处理人
-            if (!Pubfunc.f_itemExists(uids, dest.hha, ","))
+            if (!Pubfunc.f_itemExists(uids, dest.subWi, ","))
             {   // 待处理的人数加 1
                 // Adds the handlers so the joint item counts one more pending branch.
                 gxd.addSubWi(ref dest, uids);

@@ -58,7 +58,6 @@ public class cWorkItem : BOItem, IComparable {
     internal string nextWi = "";
     internal string toUser = "";
     internal string toId = "";
-    internal string hha = "";
     internal bool hom = false;
     internal bool hon = false;
     internal bool hop = false;
