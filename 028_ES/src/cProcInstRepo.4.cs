@@ -199,7 +199,7 @@ public partial class cProcInstRepo : BOSet1
         string coStrBack = "";
         ESUserRepo ur = new ESUserRepo();
         ur.JoinTrans(this);
-        ESUsers eu = ur.GetList("", 0, -1, "", false, coStrInt);
+        ESUsers eu = ur.GetUserInfos(coStrInt);
         foreach (ESUser un in eu)
         {
             coStrBack += un.Name + ",";
@@ -338,8 +338,8 @@ public partial class cProcInstRepo : BOSet1
                         if (xQ == null)
                         {
                             ESRtTableRepo err = new ESRtTableRepo();
-                            ESDictionary formDetailData = new ESDictionary(StringComparer.OrdinalIgnoreCase);
-                            err.ctt(task.RtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
+                            Dictionary<string, object> formDetailData = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+                            err.GetExcelScriptData_(task.RtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
                             if (formDetailData.Count > 0)
                             {
                                 foreach (object rtValue in formDetailData.Values)
@@ -674,7 +674,7 @@ public partial class cProcInstRepo : BOSet1
                     Pubfunc.f_mergeSet(result, ref coSectStr, ',');
                     break;
                 case 2://关联同级
-                    result = eu.eez(rScope);
+                    result = eu.GetSubNodes(rScope);
                     Pubfunc.f_mergeSet(result, ref coSectStr, ',');
                     break;
                 case 3:
@@ -707,8 +707,8 @@ public partial class cProcInstRepo : BOSet1
         if (fieldVal == null)
         {
             ESRtTableRepo err = new ESRtTableRepo();
-            ESDictionary formDetailData = new ESDictionary(StringComparer.OrdinalIgnoreCase);
-            err.ctt(rtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
+            Dictionary<string, object> formDetailData = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+            err.GetExcelScriptData_(rtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
             // With no form data the handler list is left untouched.
             if (formDetailData.Count == 0)
             {

@@ -472,7 +472,7 @@ public partial class cProcInstRepo : BOSet1
                 switch (wft.Flag)
                 {
                     case CESEnum_wftaskCoManner.MultiFill:
-                        wi.WiType = isFirstNode ? CESEnum_wiType.MultiFillFirstWi : CESEnum_wiType.MultiFillWi;
+                        wi.WiType = isFirstNode ? CESEnum_wiType.MultiFillVWi : CESEnum_wiType.MultiFillWi;
                         break;
                     case CESEnum_wftaskCoManner.parallel:
                         wi.WiType = CESEnum_wiType.ParallelWi;
@@ -793,9 +793,8 @@ public partial class cProcInstRepo : BOSet1
         string find = "";
         for (int i = 0; i < bot1.RecordNum; i++)
         {
-            // Owed-parameter items never count as a branch waiting to join.
-            if (bot1.GetFldValue<int>("WiType", i) != (int)CESEnum_wiType.QianCanWi)
-                Pubfunc.f_appItemToList(bot1.GetFldText("WiId", i), ref find, ",", false);
+            // Every unfinished item of an incoming task counts (this version has no owed-parameter item type).
+            Pubfunc.f_appItemToList(bot1.GetFldText("WiId", i), ref find, ",", false);
         }
 
         // 找到了，还要检查是否符合数据汇合的条件

@@ -381,7 +381,7 @@ public partial class cProcInstRepo : BOSet1
         {
             Dictionary<string, object> dictRv = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
             ESRtTableRepo repo = new ESRtTableRepo();
-            repo.ctt(task.RtId, task.DLType.DlRtfId.ToString(), keyId, ref dictRv, false, m_oDba2Local);
+            repo.GetExcelScriptData_(task.RtId, task.DLType.DlRtfId.ToString(), keyId, ref dictRv, false, m_oDba2Local);
             // The field value comes back under "F" plus the field id, for example DlRtfId 7 gives
             // key "F7"; the lookup ignores case.
             string key = "F" + task.DLType.DlRtfId.ToString();

@@ -1277,7 +1277,7 @@ public class cWorkItemRepo :BOSet
             MainTable.SetFldValueCurrentTime("RtnTime", 0);
             // A return always stores State1 as wiState_BackForLsterFill, replacing the saved state
             // set above for IsFirst 2.
-            MainTable.SetFldValue("State1", (int)CESEnum_wiState1.wiState_BackForLsterFill);
+            MainTable.SetFldValue("State1", (int)CESEnum_wiState1.wiState_Back);
             cols += ",RtnBy,RtnByName,RtnTime";
             Pubfunc.f_appItemToList("State1", ref cols);
         }

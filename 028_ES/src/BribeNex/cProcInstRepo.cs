@@ -299,7 +299,7 @@ using System.Web;
                         {
                             _dba = new ESUserRepo();
                             _dba.Connect(m_oConnState, "", "");
-                            Users = _dba.GetUsersByMask(WhichFld);
+                            Users = _dba.GetUserInfos(WhichFld);
                             _selfFldIdList = AtlScope.RtfIds;
                             SelfCondMean = AtlScope.RtfMeaning;
                             a_selfFldIdList = _selfFldIdList.Split(',');
@@ -852,7 +852,7 @@ using System.Web;
 			            else
 			            {
 			                _bindTo = rs.get_fields("F" + BindTo.BindRtfId.ToString(), "").ToString();
-			                this.gxg.Set_Bind_WfValue(AtlField.StdId, _bindTo, BindTo.PartId);
+			                this.gxg.setAutoIdStyle(AtlField.StdId, _bindTo, BindTo.PartId);
 			                if (string.IsNullOrEmpty(_bindTo))
 			                {
 			                    originalFldhasIssuedValue = true;
