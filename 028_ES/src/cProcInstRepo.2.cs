@@ -784,7 +784,7 @@ public partial class cProcInstRepo : BOSet1
         {
             //处理流程图中的节点被删除
             string msg = "";
-            // CanDelete is checked before any row is removed, so a refusal throws before gxd.hih
+            // CanDelete is checked before any row is removed, so a refusal throws before gxd.deleteWorkItem
             // changes anything.
             if (!CanDelete(bo, pBOs, ref msg)) //判定该节点是否可删除
             {
@@ -951,7 +951,7 @@ public partial class cProcInstRepo : BOSet1
             gxd.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
 
             // Items collected in realBackWis still list pWorkItem in prevWi. The id is stripped from
-            // each of them here, and each is then saved through hif.
+            // each of them here, and each is then saved through deleteVirtualWi.
             if (!string.IsNullOrEmpty(realBackWis))
             {
                 string[] arrRealBackWis = realBackWis.Split(',');

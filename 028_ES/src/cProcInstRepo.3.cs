@@ -621,7 +621,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 curWiId = branchPrevWiId;
             }
         }
-        // Every branch item found is rebuilt through hhx and set back to wait.
+        // Every branch item found is rebuilt through getNextWis and set back to wait.
         foreach (string switchedWiId in switchedWiIds)
         {
             gxd.getNextWis(switchedWiId, ref workItems);
@@ -780,7 +780,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                     prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
                 return;
             }
-            // A read-only parallel item stops here whenever hio reports true for these next tasks.
+            // A read-only parallel item stops here whenever existsWiOfTasks reports true for these next tasks.
             if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && gxd.existsWiOfTasks(rcId, nextTaskIds))
                 return;
             Dictionary<int, string> presetFillers = new Dictionary<int, string>();

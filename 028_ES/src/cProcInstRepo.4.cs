@@ -59,7 +59,7 @@ public partial class cProcInstRepo : BOSet1
                 if (string.IsNullOrEmpty(coStrInt) && cwt.TType == CESEnum_wfTaskType.startTask)
                 {
                     // A startTask with no resolved handler falls back to the ComBy of the work
-                    // item found by hic. If there is none, it falls back to the logged-in user, so
+                    // item found by getOne. If there is none, it falls back to the logged-in user, so
                     // a start task never lacks a handler.
                     cWorkItem tiWi = gxd.getOne(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
                     if (tiWi != null && tiWi.ComBy != 0)
@@ -123,7 +123,7 @@ public partial class cProcInstRepo : BOSet1
             string taskIds = "";
             cWorkflow subWfDef = null;
             string subPiDefKeyCur = _CreateWiForJoint(cwt, oper, piId, defId, ref taskIds, ref subWfDef, curWiId, val, tm, curTask);
-            // An empty key from gzs means no sub-flow is started.
+            // An empty key from _CreateWiForJoint means no sub-flow is started.
             if (string.IsNullOrEmpty(subPiDefKeyCur))
             {
                 return "";
@@ -857,8 +857,8 @@ public partial class cProcInstRepo : BOSet1
              || curTask.IfSendWxAndDing
              )
         {
-            // Notices receive wi by ref before it is passed to gxd.hip, so any change made while
-            // building them is in what hip receives.
+            // Notices receive wi by ref before it is passed to gxd.addWi, so any change made while
+            // building them is in what addWi receives.
             _CreateWi_Notice(oper, curTask, ref wi, val, tm, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
 
         }

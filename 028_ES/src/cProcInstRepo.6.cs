@@ -123,7 +123,7 @@ public partial class cProcInstRepo : BOSet1
         ESUserRepo userRepo = new ESUserRepo();
         userRepo.Connect(this.m_oDba);
         ESUsers users = userRepo.GetUserInfos(todoUserIds);
-        // A null result from efb signals failure and is raised as an error. An empty collection
+        // A null result from GetUserInfos signals failure and is raised as an error. An empty collection
         // only means there is no one to notify.
         if (users == null)
         {
