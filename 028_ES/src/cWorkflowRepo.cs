@@ -377,6 +377,90 @@ public class cWorkflowRepo : BOSet1
         }
     }
 
+    /// <summary>
+    /// The field settings of task tId, as the work-item forms read them.
+    /// </summary>
+    public cWftFlds GetAllOfWft(int tId, string rtId)
+    {
+        cWftFlds flds = new cWftFlds();
+        InitWftFlds(rtId, tId, ref flds);
+        return flds;
+    }
+
+    /// <summary>
+    /// Fills the field settings of a task.
+    /// </summary>
+    public void InitWftFlds(ref cWfTask task)
+    {
+        cWftFlds flds = task.Flds;
+        flds.Clear();
+        InitWftFlds(task.RtId, task.TId, ref flds);
+    }
+
+    /// <summary>
+    /// The tasks of process pId as "TId:TName" entries joined by ";", e.g. "3:Approve;5:Review".
+    /// </summary>
+    public string GetAllTasks(int pId)
+    {
+        cESParams where = new cESParams();
+        where.SetInt(0, "PId", pId);
+        string result = "";
+        foreach (cWfTask t in ReadTasks(where))
+        {
+            if (!t.IfDel)
+                Pubfunc.f_appItemToList(t.TId + ":" + t.TName, ref result, ";");
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// Whether work items of task tId exist (running or done); reason lists their cases.
+    /// </summary>
+    public bool CheckDoExist(int tId, ref string reason)
+    {
+        cESParams where = new cESParams();
+        where.SetInt(0, "TId", tId);
+        IESRecordset rs = m_oDba.SelectTable("ES_WorkItem", "distinct RcId", where, "RcId");
+        while (rs != null && !rs.eof)
+        {
+            Pubfunc.f_appItemToList(rs.get_fieldsText("RcId"), ref reason, ",");
+            rs.MoveNext();
+        }
+        return rs != null && rs.rowCount > 0;
+    }
+
+    /// <summary>
+    /// 启用或停用模板的工作流
+    /// </summary>
+    public bool WfEnable(string rtId, bool enable)
+    {
+        ClearErr();
+        cESParams set = new cESParams();
+        set.SetInt(0, "Enable", enable ? 1 : 0);
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        if (!m_oDba.UpdateTable("ES_WorkFlow", set, where))
+        {
+            SetErr("Error in cWorkflowRepo.WfEnable: " + m_oDba.errDescription, CESEnum_ErrType.Customed);
+            return false;
+        }
+        return true;
+    }
+
+    /// <summary>
+    /// The task of the case's most recently completed work item; null when none is completed.
+    /// </summary>
+    public cWfTask GetLastCompleteTask(string rcId)
+    {
+        cESParams where = new cESParams();
+        where.SetText(0, "RcId", rcId);
+        where.SetInt(1, "State", (int)CESEnum_wiState.wiState_Com);
+        IESRecordset rs = m_oDba.SelectTable("ES_WorkItem", "TId", where, "ComDate desc", null, null, 1);
+        if (rs == null || rs.eof)
+            return null;
+        return GetOneTask(rs.get_fieldsInt("TId"));
+    }
+
     private cWfLinks ReadLinks(cESParams where, cWfTasks tasks)
     {
         cWfLinks links = new cWfLinks();
