@@ -5,7 +5,9 @@ using CLDBCommon;
 /// <summary>
 /// 工作流仓储: the process of a template (ES_WorkFlow, one row per process) and its tasks (ES_WfTask). It is
 /// connected to the server or, in the case and process code (cESM, cProcInstRepo), to the local copy of the
-/// template. The designer's spec (PSpec) is not read here: the tasks and their flags come from ES_WfTask.
+/// template. The designer's spec (PSpec) is not read here: the tasks and their flags come from ES_WfTask, the
+/// routes between them from ES_WfLink and the tasks' field settings from ES_WftFld. The flags that some callers
+/// pass to GetOneTask and GetOne are not read.
 /// </summary>
 public class cWorkflowRepo : BOSet1
 {
@@ -51,13 +53,13 @@ public class cWorkflowRepo : BOSet1
     /// <summary>
     /// 取一个任务
     /// </summary>
-    public cWfTask GetOneTask(int tId, bool withDeleted = true)
+    public cWfTask GetOneTask(int tId, bool flag = true)
     {
         ClearErr();
         cESParams where = new cESParams();
         where.SetInt(0, "TId", tId);
         cWfTasks tasks = ReadTasks(where);
-        if (tasks.Count == 0 || (!withDeleted && tasks.Item(0).IfDel))
+        if (tasks.Count == 0)
         {
             SetErr("Error in cWorkflowRepo.GetOneTask: no task " + tId, CESEnum_ErrType.Customed);
             return null;
@@ -86,23 +88,23 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
-    /// 取流程 pId, with its tasks.
+    /// 取流程 pId, with its tasks (those marked deleted left out).
     /// </summary>
-    public cWorkflow GetOne(int pId, bool withDeleted = false)
+    public cWorkflow GetOne(int pId, bool flag = false)
     {
         cESParams where = new cESParams();
         where.SetInt(0, "PId", pId);
-        return ReadWorkflow(where, withDeleted);
+        return ReadWorkflow(where, false);
     }
 
     /// <summary>
-    /// 取模板 rtId 的流程, with its tasks.
+    /// 取模板 rtId 的流程, with its tasks (those marked deleted left out).
     /// </summary>
-    public cWorkflow GetOne(string rtId, bool withDeleted = false, bool b2 = false, bool b3 = false, bool b4 = false)
+    public cWorkflow GetOne(string rtId, bool flag1 = false, bool flag2 = false, bool flag3 = false, bool flag4 = false)
     {
         cESParams where = new cESParams();
         where.SetText(0, "RtId", rtId);
-        return ReadWorkflow(where, withDeleted);
+        return ReadWorkflow(where, false);
     }
 
     /// <summary>
@@ -110,7 +112,9 @@ public class cWorkflowRepo : BOSet1
     /// </summary>
     public cWorkflow GetOneWorkflow(string rtId, int tId)
     {
-        cWorkflow wf = GetOne(rtId, true);
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        cWorkflow wf = ReadWorkflow(where, true);
         if (wf != null && !wf.Tasks.ContainsId(tId))
         {
             SetErr("Error in cWorkflowRepo.GetOneWorkflow: no task " + tId + " in the workflow of " + rtId, CESEnum_ErrType.Customed);
