@@ -186,7 +186,7 @@ using System.Web;
                 // table styles keep the rows of the new case as they are.
                 if (Rttb.Created && Rttb.Style == CESEnum_TabStyle.simple)
                 {
-                    Rttb.CreateWiTable(m_oDba.DBMSType, "", false);
+                    Rttb.GetExcuBOTable(m_oDba.DBMSType, "", false);
                     FldExpr = "";
                     foreach (ESRtField Rtf in Rttb.Fields)
                     {
@@ -413,16 +413,16 @@ using System.Web;
                     if (WorkRtTable.Style != CESEnum_TabStyle.simple)
                         OnlySimpleCases = false;
 
-                    WorkBo = WorkRtTable.CreateWiTable(m_oDba.DBMSType, "", false);
+                    WorkBo = WorkRtTable.GetExcuBOTable(m_oDba.DBMSType, "", false);
                     WorkBo.JoinTrans(m_oDba2Server);
                     BoCol.Add(_id, WorkBo);
-                    WiBo = WorkRtTable.CreateWiTable(m_oDba.DBMSType, "_wi", false);
+                    WiBo = WorkRtTable.GetExcuBOTable(m_oDba.DBMSType, "_wi", false);
                     WiBo.JoinTrans(m_oDba2Server);
                     WiBoCol.Add(_id, WiBo);
 
                     if (OnlyMainRtTable == true)
                     {
-                        MainBo = WorkRtTable.CreateSrtTable();
+                        MainBo = WorkRtTable.GetBOTable();
                         MainBo.JoinTrans(m_oDba2Local);
                         mainBoCol.Add(_id, MainBo);
                     }
@@ -788,7 +788,7 @@ using System.Web;
 			    }
 			}
 			// b. 生成系统栏位值
-			List<int> LinkedFlds = RtTable.AutoIdFldIds;
+			List<int> LinkedFlds = RtTable.stdAutoIdFlds;
 			ESStdAutoId Std = null;
 			string StrId = "";
 			bool IfThisNeedNo = false;
