@@ -691,7 +691,7 @@ public partial class cProcInstRepo : BOSet1
         {
             if (tb1.Created)
             {
-                sql2 = tb1.crk(true);
+                sql2 = tb1.GetSqlInsertFldNames(true);
                 // The parameters bind in order: the first ? is the new record id, the second the
                 // source.
                 sql1 = "insert into {0}({1},ExcelServerRtId,ExcelServerRcId,ExcelServerWiId,ExcelServerRn,ExcelServerCn) select {1}," +

@@ -305,7 +305,7 @@ public partial class cProcInstRepo : BOSet1
         {
             if (current.Created)
             {
-                string text2 = current.crk(true);
+                string text2 = current.GetSqlInsertFldNames(true);
                 string text3 = SqlHelper.AddSquareBrackets(current.RealName + "_wi", this.m_oDba.DBMSType);
                 sql = string.Format("select 1 from {0} where ExcelServerWiId='{1}'", text3, wiId.Replace("'", "''"));
                 using (CLDBCommon.IESRecordset iESRecordset = this.m_oDba.ExecQuery(sql, parameters, null))

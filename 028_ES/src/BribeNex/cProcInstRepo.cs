@@ -242,7 +242,7 @@ using System.Web;
                     // Old case rows are removed, but never the row of NewRcId, even if NewRcId
                     // also appears in OldRcIds.
                     sql = "delete {0} where ExcelServerRcId<>? and ExcelServerRcId in ({1})";
-                    sql = string.Format(sql, Rttb.CaseTable.RefName(true), FldExpr4);
+                    sql = string.Format(sql, Rttb.RefName, FldExpr4);
                     m_oDba.ExecSql(ref sql, _parObj);
                 }
             }
