@@ -10,7 +10,7 @@ public partial class cExpressionWrapper : ESBaseObj
     //IntelliSense 资料来源
     tyFuncDef[] pFuncDef = new tyFuncDef[81];
     //语法规则
-    bl[] _synTax = new bl[15];
+    tySyntax[] _synTax = new tySyntax[15];
 
     //系统变量
     Dictionary<int, string> _sysVar = new Dictionary<int, string>();

@@ -1,3 +1,8 @@
+using ProcRules;
+using com.alvorio.elasticsearch.core;
+using me.es.server.RuleReader2;
+using ESBaseCore;
+using ESTypeDesign;
 using System;
 using System.Collections.Generic;
 using System.Linq;

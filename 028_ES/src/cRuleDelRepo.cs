@@ -1,3 +1,4 @@
+using com.alvorio.elasticsearch.core;
 using System;
 using System.Xml;
 using System.Data;

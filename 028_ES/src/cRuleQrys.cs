@@ -1,4 +1,3 @@
-using TR = Framework.Util.DbHashtable;
 
 using System.Data.OleDb;
 using System.Data.Common;

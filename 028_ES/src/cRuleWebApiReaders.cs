@@ -1,3 +1,4 @@
+using ProcRules;
 
 /// <summary>
 /// サーバに登録されている webapi_connect 一覧

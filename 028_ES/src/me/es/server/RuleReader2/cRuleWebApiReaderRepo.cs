@@ -1,3 +1,4 @@
+using ProcRules;
 #region
 
 using System;
