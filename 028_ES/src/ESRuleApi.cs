@@ -257,7 +257,7 @@ public class cRuleWebApiWriter : cRuleBase
     /// Returns a "specs" element with two "spec" children, usedb "0" and then "1", plus a "cond"
     /// child when ExecCond is set. Any exception is recorded through SetErr and gives "".
     /// </summary>
-    internal string m_PreSpecs(
+    internal string MakeRuleSpec(
         CESTypeConnState st,
         string replaceDtName = "",
         string replaceFldNames = "")

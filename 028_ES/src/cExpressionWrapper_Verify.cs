@@ -71,10 +71,10 @@ public partial class cExpressionWrapper : ESBaseObj
             XmlElement rootElement = xmlDoc.DocumentElement;
             // The tree root may report a different result type than requested. If the attribute is
             // absent, the requested type is kept.
-            realBaseType = Pubfunc.getNodeAttr<int>(rootElement, "dataType", exprDataType);
+            realBaseType = Pubfunc.getNodeAttr(rootElement, "dataType", exprDataType);
             // A root with no children and symbol 4 means the whole formula is a single item; the
             // caller is told it is a bare field.
-            if ((rootElement.ChildNodes.Count == 0) && ((int)Pubfunc.getNodeAttr<int>(rootElement, "symbol", 0) == 4))
+            if ((rootElement.ChildNodes.Count == 0) && ((int)Pubfunc.getNodeAttr(rootElement, "symbol", 0) == 4))
             {
                 isField = true;
             }
@@ -119,7 +119,7 @@ public partial class cExpressionWrapper : ESBaseObj
         //leaf node
         if (y == 0)
         {
-            primary = Pubfunc.getNodeAttr<string>(n, "primary", "");
+            primary = Pubfunc.getNodeAttr(n, "primary", "");
             // Leaf rule: a leaf is dropped when its primary text mentions any listed table.
             if (checkDtInsExp(keys, primary))
             {
@@ -141,7 +141,7 @@ public partial class cExpressionWrapper : ESBaseObj
             {
                 n.RemoveChild(c1);
                 // Symbol 27 is a function-argument list; losing any argument drops the whole list.
-                if ((int)Pubfunc.getNodeAttr<int>(n, "symbol", 0) == 27) //函数参数,无参任何一个参数都行
+                if ((int)Pubfunc.getNodeAttr(n, "symbol", 0) == 27) //函数参数,无参任何一个参数都行
                 {
                     n = null;
                     return;
@@ -158,11 +158,11 @@ public partial class cExpressionWrapper : ESBaseObj
         // child, and any other symbol is dropped.
         if (n.ChildNodes.Count == 1)
         {
-            ESRuleSymbolType sym = (ESRuleSymbolType)Pubfunc.getNodeAttr<int>(n, "symbol", 0);
+            ESRuleSymbolType sym = (ESRuleSymbolType)Pubfunc.getNodeAttr(n, "symbol", 0);
             //除了表达式（主要挑“-”）与函数参数集合,其他的有一个子节点就替换了自已
             if ((sym != ESRuleSymbolType.Function) && (sym != ESRuleSymbolType.Expr))
             {
-                if ((int)Pubfunc.getNodeAttr<int>(n, "symbol", 0) == 20)
+                if ((int)Pubfunc.getNodeAttr(n, "symbol", 0) == 20)
                 {
                     n = (System.Xml.XmlElement)n.FirstChild;
                     return;

@@ -818,7 +818,7 @@ public class cRuleAgent:BaseDBOperator
             bFillNotMatched = false;
             insBatch = "";
             string spec = m_oRuleQry.RuleSpec;
-            string preSpec = m_oRuleQry.hkr;
+            string preSpec = m_oRuleQry.m_oRuleSpec_TmpTabSql;
             if (m_oRuleQry.RuleType != Enum_RuleType.eRuleCaxQry)
             {
                 caxLocalDb = "";
@@ -827,12 +827,12 @@ public class cRuleAgent:BaseDBOperator
             if (m_oRuleQry.RuleType == Enum_RuleType.eRuleWebApiReader)
             {
                 IESRecordset rsParams = null;
-                if (!string.IsNullOrEmpty(m_oRuleQry.hkp))
+                if (!string.IsNullOrEmpty(m_oRuleQry.m_oRuleSpec))
                 {
                     string sql = "";
                     cESParams ps = new cESParams();
                     IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-                    akj(m_oRuleQry.hkp, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
+                    akj(m_oRuleQry.m_oRuleSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                     rsParams = srvDba.CommitQuery(sql, null, null, true);
                     DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rsParams);
@@ -847,7 +847,7 @@ public class cRuleAgent:BaseDBOperator
             }
             else if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry)
             {
-                if (!PrepareProcParams(m_oRuleQry.hkq, m_oRuleQry.RuleId, m_oRuleQry.DistinctFromSelf, false))
+                if (!PrepareProcParams(m_oRuleQry.m_oRuleSpec_Pro, m_oRuleQry.RuleId, m_oRuleQry.DistinctFromSelf, false))
                 {
                     needFill = false;
                     return true;
@@ -866,9 +866,9 @@ public class cRuleAgent:BaseDBOperator
                         m_oDba.ExecSql(ref sql, ps);
                     }
 
-                    if (m_oRuleQry.hks != "")
+                    if (m_oRuleQry.m_oRuleSpec_ExecSql != "")
                     {
-                        akj(m_oRuleQry.hks, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
+                        akj(m_oRuleQry.m_oRuleSpec_ExecSql, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                         sql = SqlHelper.MakeSql(sql, ps, m_oDba.DBMSType, "", false, false);
                         IESRecordset procRs = m_oDba.CommitQuery(sql, ps, null, false);
                         using (procRs)
@@ -892,11 +892,11 @@ public class cRuleAgent:BaseDBOperator
                         }
                     }
                 }
-                else if (m_oRuleQry.hks != "")
+                else if (m_oRuleQry.m_oRuleSpec_ExecSql != "")
                 {
                     string tmpTab = "#" + cRuleBase.cst_Tmp_ProcRecordsetTab.Substring(1) + Pubfunc.RandomNumber(6);
                     spec = spec.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
-                    string fillSpec = m_oRuleQry.hks.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
+                    string fillSpec = m_oRuleQry.m_oRuleSpec_ExecSql.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
                     akj(fillSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oDba.DBMSType, "", false, false);
                     m_oDba.ExecSql(ref sql, ps);
@@ -1084,12 +1084,12 @@ public class cRuleAgent:BaseDBOperator
         if (rule.RuleType == Enum_RuleType.eRuleWebApiReader)
         {
             IESRecordset rsParams = null;
-            if (!string.IsNullOrEmpty(rule.hkp))
+            if (!string.IsNullOrEmpty(rule.m_oRuleSpec))
             {
                 string sql = "";
                 cESParams ps = new cESParams();
                 IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-                akj(rule.hkp, ref sql, ref ps, false, false, rule.DistinctFromSelf, srvDba, rule.RuleType);
+                akj(rule.m_oRuleSpec, ref sql, ref ps, false, false, rule.DistinctFromSelf, srvDba, rule.RuleType);
                 sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                 rsParams = srvDba.CommitQuery(sql, null, null, true);
             }
@@ -2679,11 +2679,11 @@ public class cRuleAgent:BaseDBOperator
                         sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", m_oConnState.dbmsType != DBMSTypes.mssql2000 && ru.RuleType == Enum_RuleType.eRuleInsDetail
                             , false);
                         //oracle代码生成中插入新case主表数据会添加ExcelServerCHG=1，此处手动屏蔽
-                        if (!ru.hkt && sql.Contains(",ExcelServerCHG=1") && ru.RuleType == Enum_RuleType.eRuleUpd)
+                        if (!ru.UpdTmpCase && sql.Contains(",ExcelServerCHG=1") && ru.RuleType == Enum_RuleType.eRuleUpd)
                         {
                             sql = sql.Replace(",ExcelServerCHG=1","");
                         }
-                        if (!ru.hkt && sql.Contains(",1 as ExcelServerCHG") && ru.RuleType == Enum_RuleType.eRuleInsDetail)
+                        if (!ru.UpdTmpCase && sql.Contains(",1 as ExcelServerCHG") && ru.RuleType == Enum_RuleType.eRuleInsDetail)
                         {
                             sql = sql.Replace(",1 as ExcelServerCHG", ",0 as ExcelServerCHG");
                         }
@@ -2713,7 +2713,7 @@ public class cRuleAgent:BaseDBOperator
                     a = execDba.CommitQuery(sql, null, "", true);
                     break;
                 case Enum_RuleType.eRuleProcedureExec:
-                    if (PrepareProcParams(ru.hkq, ru.RuleId, ru.DistinctFromSelf, useDb) == false)
+                    if (PrepareProcParams(ru.m_oRuleSpec_Pro, ru.RuleId, ru.DistinctFromSelf, useDb) == false)
                     {
                         return true;
                     }

@@ -92,6 +92,7 @@ public class cRuleBase : BOItem
 
 	public string DtNameDest;
 	public string RtIdDest = "";
+	public string RtIdDestInLock = "", RtIdDestInLockDelete = "", RtIdDestInNotice = "", RtIdDestInHid = "", RtIdDestAutoCommit = "";
 
 	public bool ReSave;
 

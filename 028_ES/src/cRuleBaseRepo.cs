@@ -222,7 +222,7 @@ public class cRuleBaseRepo : BOSet
         x.RuleId = otable.GetFldValue<string>("RuleId", index, false);
         // hko keeps the key as it was loaded. _SetBO0 and CheckUnique pass it as the old value, so
         // the update still finds the stored row.
-        x.hko = x.RuleId;     // 主键
+        x.OldId = x.RuleId;     // 主键
         x.RtId = otable.GetFldValue<string>("RtId", index, false);
         x.RuleName = otable.GetFldValue<string>("RuleName", index, false);
         // RuleName_0 keeps the name as loaded. It is passed as the old value when saving and when
@@ -329,7 +329,7 @@ public class cRuleBaseRepo : BOSet
         int row = 0;
         // The second argument is the old key value. It lets the row be located by the id it was
         // loaded with.
-        MainTable.SetFldValue("RuleId", x.RuleId, x.hko);
+        MainTable.SetFldValue("RuleId", x.RuleId, x.OldId);
         MainTable.SetFldValue("RtId", x.RtId, x.RtId);
         MainTable.SetFldValue("RuleName", x.RuleName, x.RuleName_0);
         MainTable.SetFldValue("RuleDesc", x.RuleDesc);
@@ -447,7 +447,7 @@ public class cRuleBaseRepo : BOSet
 
         // Only the key fields are filled, which is all the key check needs. The old values let the
         // rule's own stored row be ignored when it is being edited.
-        MainTable.SetFldValue("RuleId", x.RuleId, x.hko);
+        MainTable.SetFldValue("RuleId", x.RuleId, x.OldId);
         MainTable.SetFldValue("RtId", x.RtId, x.RtId);
         MainTable.SetFldValue("RuleName", x.RuleName, x.RuleName_0);
 
@@ -636,7 +636,7 @@ public class cRuleBaseRepo : BOSet
             // Such rules are skipped unless the filter asks for them.
             if (!filter.ContainDisabled)
             {
-                if (Pubfunc.f_itemExists(((int)Enum_RuleOp.Disabled).ToString(), one.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), one.Op))
                 {
                     // 过滤掉禁用的
                     continue;
@@ -685,7 +685,7 @@ public class cRuleBaseRepo : BOSet
 
             if (!filter.ContainDisabled)
             {
-                if (Pubfunc.f_itemExists(((int)Enum_RuleOp.Disabled).ToString(), one.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), one.Op))
                 {
                     // 过滤掉禁用的
                     continue;
@@ -722,12 +722,12 @@ public class cRuleBaseRepo : BOSet
         filter.wftId = wftId;
         // Only plain update rules of the given template are returned.
         filter.RuleType = ((int)Enum_RuleType.eRuleUpd).ToString();
-        filter.SuperRuleType = (int)Enum_RuleType.SRT_Upd;
+        filter.SuperRuleType = 2;
         // onlyInHotKey limits the query to rules whose Op includes InHotKey and also drops
         // disabled rules.
         if (onlyInHotKey)
         {
-            filter.Op = ((int)Enum_RuleOp.InHotKey).ToString();
+            filter.Op = ((int)Enum_esRuleOp.eUpd_Manual).ToString();
         }
         if (onlyInHotKey)
         {
@@ -764,7 +764,7 @@ public class cRuleBaseRepo : BOSet
 
             if (!filter.ContainDisabled)
             {
-                if (Pubfunc.f_itemExists(((int)Enum_RuleOp.Disabled).ToString(), one.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), one.Op))
                 {
                     // 过滤掉禁用的
                     continue;
@@ -1126,7 +1126,7 @@ public class cRuleBaseRepo : BOSet
                         // the child repo's error.
                         ThrowError(qryRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(qry.toXmlNode(doc));
+                    xmlElement.AppendChild(qry.aye(doc));
                     break;
                 case Enum_RuleType.eRuleUpd:
                     upd = updRepo.GetOne(rule.RuleId);
@@ -1134,7 +1134,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(updRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(upd.toXmlNode(doc));
+                    xmlElement.AppendChild(upd.getXmlBySelf(doc));
                     break;
                 case Enum_RuleType.eRuleNewCase:
                     newCase = newCaseRepo.GetOne(rule.RuleId, true);
@@ -1142,7 +1142,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(newCaseRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(newCase.toXmlNode(doc));
+                    xmlElement.AppendChild(newCase._ExportInXmlStruct(doc));
                     break;
                 case Enum_RuleType.eRuleDelCase:
                     delCase = delCaseRepo.GetOne(rule.RuleId);
@@ -1150,7 +1150,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(delCaseRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(delCase.toXmlNode(doc));
+                    xmlElement.AppendChild(delCase.GetXmlRuleNode(doc));
                     break;
                 case Enum_RuleType.eRuleInsDetail:
                     insDetail = insDetailRepo.GetOne(rule.RuleId);
@@ -1166,7 +1166,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(delDetailRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(delDetail.toXmlNode(doc));
+                    xmlElement.AppendChild(delDetail.GetNodeRet(doc));
                     break;
                 case Enum_RuleType.eRuleSms:
                 case Enum_RuleType.eRuleMail:
@@ -1179,7 +1179,7 @@ public class cRuleBaseRepo : BOSet
                     }
                     // Message-style rules are written with toToprintXmlNode, unlike the other
                     // types.
-                    xmlElement.AppendChild(dt.toToprintXmlNode(doc));
+                    xmlElement.AppendChild(dt._SO(doc));
                     break;
                 case Enum_RuleType.eRuleNewWord:
                     newWord = newWordRepo.GetOne(rule.RuleId, true);
@@ -1187,7 +1187,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(newWordRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(newWord.toXmlNode(doc));
+                    xmlElement.AppendChild(newWord._export(doc));
                     break;
                 case Enum_RuleType.eRuleWebApiWriter:
                     webApiWriter = webApiWriterRepo.GetOne(rule.RuleId, false);
@@ -1195,7 +1195,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(webApiWriterRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(webApiWriter.toXmlNode(doc));
+                    xmlElement.AppendChild(webApiWriter.m_SaveXml(doc));
                     break;
                 case Enum_RuleType.eRuleWebApiReader:
                     webApiReader = webApiReaderRepo.GetOne(rule.RuleId, false);
@@ -1203,7 +1203,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(webApiReaderRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(webApiReader.toXmlNode(doc));
+                    xmlElement.AppendChild(webApiReader.GetSpec_Save(doc));
                     break;
                 case Enum_RuleType.eRuleProcedureQry:
                 case Enum_RuleType.eRuleProcedureExec:
@@ -1212,7 +1212,7 @@ public class cRuleBaseRepo : BOSet
                     {
                         ThrowError(procedureRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(procedure.toXmlNode(doc));
+                    xmlElement.AppendChild(procedure._GetRuleXml(doc));
                     break;
             }
         }
@@ -1330,7 +1330,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleCaxQry:
                     qryRepo = new cRuleQryRepo();
                     qryRepo.Connect(m_oConnState);
-                    qry = qryRepo.FromXml(each, rtId, ruleId);
+                    qry = qryRepo.ImportFromXml(each, rtId, ruleId) as cRuleQry;
                     if (qry == null)
                     {
                         PushErr(qryRepo.ErrInfo);
@@ -1339,7 +1339,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleUpd:
                     updRepo = new cRuleUpdRepo();
                     updRepo.Connect(m_oConnState);
-                    upd = updRepo.FromXml(each, rtId, ruleId);
+                    upd = updRepo.ImportFromXml_(each, rtId, ruleId) as cRuleUpd;
                     if (upd == null)
                     {
                         PushErr(updRepo.ErrInfo);
@@ -1348,7 +1348,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleDelDetail:
                     delDetailRepo = new cRuleDelDetailRepo();
                     delDetailRepo.Connect(m_oConnState);
-                    delDetail = delDetailRepo.FromXml(each, rtId, ruleId);
+                    delDetail = delDetailRepo._ImportRuleFromEslcxFile(each, rtId, ruleId) as cRuleDelDetail;
                     if (delDetail == null)
                     {
                         PushErr(delDetailRepo.ErrInfo);
@@ -1357,7 +1357,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleInsDetail:
                     insDetailRepo = new cRuleInsDetailRepo();
                     insDetailRepo.Connect(m_oConnState);
-                    insDetail = insDetailRepo.FromXml(each, rtId, ruleId);
+                    insDetail = insDetailRepo.ImportOne(each, rtId, ruleId) as cRuleInsDetail;
                     if (insDetail == null)
                     {
                         PushErr(insDetailRepo.ErrInfo);
@@ -1366,7 +1366,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleDelCase:
                     delCaseRepo = new cRuleDelCaseRepo();
                     delCaseRepo.Connect(m_oConnState);
-                    delCase = delCaseRepo.FromXml(each, rtId, ruleId);
+                    delCase = delCaseRepo.__getRuleX(each, rtId, ruleId) as cRuleDelCase;
                     if (delCase == null)
                     {
                         PushErr(delCaseRepo.ErrInfo);
@@ -1375,7 +1375,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleNewCase:
                     newCaseRepo = new cRuleNewCaseRepo();
                     newCaseRepo.Connect(m_oConnState);
-                    newCase = newCaseRepo.FromXml(each, rtId, ruleId);
+                    newCase = newCaseRepo.ImportRule(each, rtId, ruleId) as cRuleNewCase;
                     if (newCase == null)
                     {
                         PushErr(newCaseRepo.ErrInfo);
@@ -1387,7 +1387,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleUser:
                     insDTRepo = new cRuleInsDTRepo();
                     insDTRepo.Connect(m_oConnState);
-                    dt = insDTRepo.FromXml(each, rtId, ruleId);
+                    dt = insDTRepo.atk(each, rtId, ruleId);
                     if (dt == null)
                     {
                         PushErr(insDTRepo.ErrInfo);
@@ -1396,7 +1396,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleNewWord:
                     newWordRepo = new cRuleNewWordRepo();
                     newWordRepo.Connect(m_oConnState);
-                    newWord = newWordRepo.FromXml(each, rtId, ruleId);
+                    newWord = newWordRepo.Xml2RuleNewWord(each, rtId, ruleId) as cRuleNewWord;
                     if (newWord == null)
                     {
                         PushErr(newWordRepo.ErrInfo);
@@ -1405,7 +1405,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleWebApiWriter:
                     webApiWriterRepo = new cRuleWebApiWriterRepo();
                     webApiWriterRepo.Connect(m_oConnState);
-                    webApiWriter = webApiWriterRepo.FromXml(each, rtId, ruleId);
+                    webApiWriter = webApiWriterRepo.XmlToRule(each, rtId, ruleId) as cRuleWebApiWriter;
                     if (webApiWriter == null)
                     {
                         PushErr(webApiWriterRepo.ErrInfo);
@@ -1414,7 +1414,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleWebApiReader:
                     webApiReaderRepo = new cRuleWebApiReaderRepo();
                     webApiReaderRepo.Connect(m_oConnState);
-                    webApiReader = webApiReaderRepo.FromXml(each, rtId, ruleId);
+                    webApiReader = webApiReaderRepo.FromXE(each, rtId, ruleId) as cRuleWebApiReader;
                     if (webApiReader == null)
                     {
                         PushErr(webApiReaderRepo.ErrInfo);
@@ -1424,7 +1424,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleProcedureExec:
                     procedureRepo = new cRuleProceduresRepo();
                     procedureRepo.Connect(m_oConnState);
-                    procedure = procedureRepo.FromXml(each, rtId, ruleId);
+                    procedure = procedureRepo._Create_cRuleProcedure_FromSXmlNode(each, rtId, ruleId) as cRuleProcedure;
                     if (procedure == null)
                     {
                         PushErr(procedureRepo.ErrInfo);
@@ -1871,7 +1871,7 @@ public class cRuleBaseRepo : BOSet
         string dbIds = string.Join(",", dts.Select(x => x.DtId).Distinct());
         CESType_FilterTable filterDb = new CESType_FilterTable();
         filterDb.dtIds = dbIds;
-        filterDb.tableType = (int)Enum_DtType.edtRealTable;
+        filterDb.tableType = (int)CESEnum_UserTableType.usrTable;
         filterDb.noView = true;
         ESDBTableRepo fromRepo = new ESDBTableRepo();
         fromRepo.Connect(st);
@@ -1972,7 +1972,7 @@ public class cRuleBaseRepo : BOSet
         string dtIdDests = string.Join(",", dts.Select(x => x.DtId).Distinct());
         CESType_FilterTable filterDb = new CESType_FilterTable();
         filterDb.dtIds = dtIdDests;
-        filterDb.tableType = (int)Enum_DtType.edtRealTable;
+        filterDb.tableType = (int)CESEnum_UserTableType.usrTable;
         filterDb.noView = true;
         ESDBTableRepo fromRepo = new ESDBTableRepo();
         fromRepo.Connect(st);

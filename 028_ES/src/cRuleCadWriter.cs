@@ -367,7 +367,7 @@ public class cRuleCadWriter : cRuleBase
         RuleDesc = root.OuterXml;
     }
 
-    internal string ard(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+    internal string _get_varNames(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
     {
         try
         {

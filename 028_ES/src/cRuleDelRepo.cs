@@ -79,7 +79,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
 
         int idxRec = 0;
         BOTable oTblSub = SubTable("ES_RuleDelCase");
-        oTblSub.SetFldValue("RuleId", rClsU.RuleId, rClsU.hko, idxRec, null,
+        oTblSub.SetFldValue("RuleId", rClsU.RuleId, rClsU.OldId, idxRec, null,
             Enum_FldValueState.normal, true, false);
         oTblSub.SetFldValue("RtIdDest", rClsU.RtIdDest, idxRec, false, null,
             Enum_FldValueState.normal, true, false, true);
@@ -123,7 +123,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
             bRet = CommitTrans(ref bTrans);
             // Listeners are notified only after the commit succeeds.
             if (bRet)
-                x.NotifyChanged();
+                x.__n280381b4c8703632d91e387f();
             return bRet;
         }
         catch (Exception e)
@@ -229,7 +229,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
 
             bRet = CommitTrans(ref bTrans);
             if (bRet)
-                x.NotifyChanged();
+                x.__n280381b4c8703632d91e387f();
             return bRet;
         }
         catch (Exception e)
@@ -424,7 +424,7 @@ public class cRuleDelDetail : cRuleBase
             _ReplaceNameInContent(replaceDtName, replaceFldNames);
     }
 
-    internal string GenSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+    internal string MakeRowForRuleSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
     {
         try
         {

@@ -204,7 +204,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         // The One2One detail is always row 0.
         int j = 0;
         BOTable t = SubTable("ES_RuleInsDT");
-        t.SetFldValue("RuleId", u.RuleId, u.hko, j);
+        t.SetFldValue("RuleId", u.RuleId, u.OldId, j);
         t.SetFldValue("DtIdDest", u.DtIdDest, j);
         t.SetFldValue("SDts", u.Dts, j);
         t.SetFldValue("JoinCond", u.JoinCond, j);
@@ -226,7 +226,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
 
             t = SubTable("ES_URuleFill");
 
-            t.SetFldValue("RuleId", u.RuleId, u.hko, j0);
+            t.SetFldValue("RuleId", u.RuleId, u.OldId, j0);
 
             t.SetFldValue("FldIdDest", fi.FldIdDest, j0);
             t.SetFldValue("Expr", fi.Expr, j0);
@@ -261,7 +261,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             // error returns false before the transaction begins.
             x.SysUserFld = ati();
 
-            x.RuleSpec = x.ata(m_oConnState);
+            x.RuleSpec = x.GetSpec_(m_oConnState);
 
             if (x.ErrInfo.HasError())
             {
@@ -520,7 +520,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             PrepareSave_(ref TempVar_0);
             x.SysUserFld = ati();
 
-            x.RuleSpec = x.ata(m_oConnState, replaceDtName, replaceFldNames);
+            x.RuleSpec = x.GetSpec_(m_oConnState, replaceDtName, replaceFldNames);
 
             if (x.ErrInfo.HasError())
             {

@@ -119,7 +119,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
     	
 	    // A rule has exactly one detail row (One2One), so it always goes into row 0.
 	    BOTable subTable = SubTable("ES_RuleInsDetail");
-	    subTable.SetFldValue("RuleId", bo.RuleId, bo.OriginalRuleId, i);
+	    subTable.SetFldValue("RuleId", bo.RuleId, bo.OldId, i);
 	    subTable.SetFldValue("RtIdDest", bo.RtIdDest, i, false);
 	    subTable.SetFldValue("DtIdDest", bo.DtIdDest, i, false);
 	    subTable.SetFldValue("Matcher", bo.Matcher, i, false);
@@ -133,7 +133,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             si = bo.SetManner.Item(l);
 
             subTable = SubTable("ES_URuleFill");
-            subTable.SetFldValue("RuleId", bo.RuleId, bo.OriginalRuleId, l);
+            subTable.SetFldValue("RuleId", bo.RuleId, bo.OldId, l);
             subTable.SetFldValue("FldIdDest", si.FldIdDest, l, false);
             subTable.SetFldValue("Expr", si.Expr, l, false);
             subTable.SetFldValue("IsUnique", si.IsUnique ? 1 : 0, l, false);
@@ -185,7 +185,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             if (bCommit)
             {
                 // The object is marked saved only after a successful commit.
-                x.MarkSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return bCommit;
 
@@ -306,7 +306,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             if (bCommit)
             {
-                x.MarkSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return bCommit;
         }
@@ -387,7 +387,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             MainTable.SetFilterIn("RuleId", ruleIds);
 
             if(!containDisabled)
-                MainTable.SetFilter("Op", ((int)Enum_RuleOp.disabled).ToString(),"not like");
+                MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(),"not like");
 
             if (!GetList(true, false))
                 return null;
@@ -428,7 +428,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             // the query.
             if (!filter.ContainDisabled)
             {
-                if (Pubfunc.f_itemExists(((int)Enum_RuleOp.disabled).ToString(), bo.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), bo.Op))
                     continue;
             }
             // Rules are keyed by RuleId here, while GetList adds them without a key.

@@ -78,7 +78,7 @@ public class cRuleNewCase : cRuleBase
     /// selects with form data read from the database. Any exception is recorded through SetErr, and
     /// the method then returns "" instead of throwing.
     /// </summary>
-    internal string _getSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+    internal string _specFactory(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
     {
         try
         {
@@ -296,7 +296,7 @@ public class cRuleNewCase : cRuleBase
         }
         string isql_ = "";
         string ihaving_ = "";
-        _ParseExpression(ref m_oAllExpr, exp_, (ClESRule.ESRuleDataType)ExpDataType.esDTypeBoolean, ref isql_, ref ihaving_, "where");
+        _ParseExpression(ref m_oAllExpr, exp_, (ClESRule.ESRuleDataType)Enum_ExpDataType.esDTypeBoolean, ref isql_, ref ihaving_, "where");
         if (!String.IsNullOrEmpty(isql_))
         {
             cond_.Add(isql_);

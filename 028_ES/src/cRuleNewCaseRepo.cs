@@ -310,7 +310,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         int index = 0;
         BOTable tb = SubTable(ESDBNames.Table_RuleNewCase);
         //now let me manage writable fields
-        tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldRuleId, index);
+        tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldId, index);
         tb.SetFldValue(ESDBNames.Fld_RtIdDest, x.RtIdDest);
         tb.SetFldValue(ESDBNames.Fld_FillerType, x.FillerType);
         tb.SetFldValue(ESDBNames.Fld_FillerRtfId, x.FillerRtfId);
@@ -326,7 +326,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         {
             ftr = x.FillManner.Item(i);
 
-            tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldRuleId, i);
+            tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldId, i);
             tb.SetFldValue(ESDBNames.Fld_RtfIdDest, ftr.RtfIdDest, i);
             tb.SetFldValue(ESDBNames.Fld_Expr, ftr.Expr, i);
             tb.SetFldValue(ESDBNames.Fld_IfIndex, ftr.IfIndex ? 1 : 0, i);
@@ -383,7 +383,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             bool cmt = CommitTrans(ref ifinner);
             // The in-memory rule is refreshed only after the commit succeeds.
             if (cmt)
-            { basex.Refresh(); }
+            { basex.__n280381b4c8703632d91e387f(); }
             return cmt;
         }
         catch (System.Exception ex)
@@ -516,7 +516,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             basex = (cRuleBase)x;
             bool cmt = CommitTrans(ref ifinner);
             if (cmt)
-            { basex.Refresh(); }
+            { basex.__n280381b4c8703632d91e387f(); }
             return cmt;
         }
         catch (System.Exception ex)

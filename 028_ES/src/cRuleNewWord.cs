@@ -181,7 +181,7 @@ public class cRuleNewWord : cRuleBase
     /// Returns the spec as XML: a specs element with one select spec, plus a cond element only when
     /// ExecCond is set. On failure it records the error and returns "".
     /// </summary>
-    internal string _specFactory(CESTypeConnState st,string replaceDtName = "", string replaceFldNames = "")
+    internal string MakeRuleSpec(CESTypeConnState st,string replaceDtName = "", string replaceFldNames = "")
     {
         try
         {

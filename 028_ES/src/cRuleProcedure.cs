@@ -526,7 +526,7 @@ public class cRuleProcedure : cRuleBase {
 
         string sql = "";
         if (RuleType == Enum_RuleType.eRuleProcedureExec) {
-            if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure) {
+            if (SqlObjectInfo.Type == Enum_SqlObjectType.P) {
                 bool hasParams = ParamSet.Count > 0;
                 if (DBMSType2 == DBMSTypes.PostgreSQL) {
                     sql = string.Format("{{call {0} ({1})}}", SqlObjectInfo.Name, hasParams ? cRuleBase.cst_SysVar_Pro_Func_Params : "");
@@ -546,7 +546,7 @@ public class cRuleProcedure : cRuleBase {
             bool setNocountOff = false;
             string wrapSql = "";
             bool useWrapSql = false;
-            if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure) {
+            if (SqlObjectInfo.Type == Enum_SqlObjectType.P) {
                 setNocountOff = DBMSType2 == DBMSTypes.SqlServer;
                 useWrapSql = !(DBMSType2 == DBMSTypes.SqlServer);
                 string tmpFldSql = "";
@@ -828,7 +828,7 @@ public class cRuleProcedure : cRuleBase {
                 string.Format(sql, SqlObjectInfo.Name, hasParams ? cRuleBase.cst_SysVar_Pro_Func_Params : ""));
             return;
         }
-        if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure) {
+        if (SqlObjectInfo.Type == Enum_SqlObjectType.P) {
             from.Add(SqlObjectInfo.Alias,
                 DBMSType2 == DBMSTypes.SqlServer ? cRuleBase.cst_Tmp_ProcRecordsetTab : cRuleBase.cst_Tmp_ProcRecordsetTab_NotMS);
         }
@@ -885,7 +885,7 @@ public class cRuleProcedure : cRuleBase {
         }
     }
 
-    internal string _GetStartCondSpec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
+    internal string _TransStartCond2Spec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
         if (string.IsNullOrEmpty(StartCondText)) {
             return "";
         }
@@ -893,7 +893,7 @@ public class cRuleProcedure : cRuleBase {
         return _GetCondSpec(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
     }
 
-    internal string _GetStopCondSpec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
+    internal string _TransStopCond2Spec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
         if (string.IsNullOrEmpty(StopCondText)) {
             return "";
         }
@@ -1081,7 +1081,7 @@ public class cRuleProcedure : cRuleBase {
         foreach (ESRuleProcedure_Param param in ParamSet) {
             fldIndex = rs.TryGetFieldIndex(param.Name);
             if (fldIndex < 0) {
-                if (SqlObjectInfo.Type != Enum_SqlObjectType.Procedure) {
+                if (SqlObjectInfo.Type != Enum_SqlObjectType.P) {
                     if (DBMSType2 != DBMSTypes.SqlServer) {
                         string msg = ResourceExternal.LoadResString("87018", "未对参数 @ 指定填充方式");
                         ThrowError(ResourceExternal.ErrMsg(msg, new string[] { param.Name }));
@@ -1126,14 +1126,14 @@ public class cRuleProcedure : cRuleBase {
                 paramValue = rs.get_fieldsDouble(fldIndex, 0d);
             }
             else {
-                paramValue = SqlObjectInfo.Type != Enum_SqlObjectType.Procedure ? "default" : "";
+                paramValue = SqlObjectInfo.Type != Enum_SqlObjectType.P ? "default" : "";
             }
-            if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure && tempIfAlreadyOpen) {
+            if (SqlObjectInfo.Type == Enum_SqlObjectType.P && tempIfAlreadyOpen) {
                 paramValue = string.Format((DBMSType2 == DBMSTypes.PostgreSQL || DBMSType2 == DBMSTypes.MySql ? "" : "set ") + "{0}={1};", param.Name, paramValue.ToString());
             }
             Pubfunc.f_appItemToList(paramValue.ToString(),
                 ref tmpFldSql,
-                (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure && tempIfAlreadyOpen) ? "" : ",",
+                (SqlObjectInfo.Type == Enum_SqlObjectType.P && tempIfAlreadyOpen) ? "" : ",",
                 true);
         }
         return tmpFldSql;

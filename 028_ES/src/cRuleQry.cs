@@ -1127,7 +1127,7 @@ public class cRuleQry : cRuleBase
         }
     }
 
-    internal string ayb(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
+    internal string GetExecConSpec(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
     {
         if (string.IsNullOrEmpty(this.ExecCondition))
         {
@@ -1135,27 +1135,27 @@ public class cRuleQry : cRuleBase
         }
         // Copied into a local because aql takes the spec by ref.
         string szSpec = this.ExecCondition;
-        return this.aql(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
+        return this.GetConditonSpec_(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
     }
 
-    internal string ayc(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
+    internal string GetStartCondSpec(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
     {
         if (string.IsNullOrEmpty(this.StartCondText))
         {
             return "";
         }
         string szSpec = this.StartCondText;
-        return this.aql(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
+        return this.GetConditonSpec_(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
     }
 
-    internal string ayd(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
+    internal string GetStopCondSpec(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
     {
         if (string.IsNullOrEmpty(this.StopCondText))
         {
             return "";
         }
         string szSpec = this.StopCondText;
-        return this.aql(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
+        return this.GetConditonSpec_(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
     }
 
     /// <summary>

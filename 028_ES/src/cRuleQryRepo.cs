@@ -184,7 +184,7 @@ public class cRuleQryRepo:BOSet
         returnInstance.RuleId = base.MainTable.GetFldValue<string>("RuleId", index);
         // hko and RuleName_0 keep the values as loaded. _SetBO passes them next to the current
         // values when writing the key fields.
-        returnInstance.hko = returnInstance.RuleId;
+        returnInstance.OldId = returnInstance.RuleId;
         returnInstance.RtId = base.MainTable.GetFldValue<string>("RtId", index);
         returnInstance.RuleName = base.MainTable.GetFldValue<string>("RuleName", index);
         returnInstance.RuleName_0 = returnInstance.RuleName;
@@ -334,7 +334,7 @@ public class cRuleQryRepo:BOSet
         int index = 0;
         // RuleId and RuleName are written with their loaded values as well, which lets the base
         // class tell an existing key from a changed one.
-        base.MainTable.SetFldValue("RuleId", x.RuleId, x.hko, index);
+        base.MainTable.SetFldValue("RuleId", x.RuleId, x.OldId, index);
         base.MainTable.SetFldValue("RtId", x.RtId, x.RtId, index, null);
         base.MainTable.SetFldValue("RuleName", x.RuleName, x.RuleName_0, index);
         base.MainTable.SetFldValue("RuleDesc", x.RuleDesc, index, false);
@@ -377,7 +377,7 @@ public class cRuleQryRepo:BOSet
         }
 
         subTab = base.SubTable("ES_RuleQry");
-        subTab.SetFldValue("RuleId", x.RuleId, x.hko, index);
+        subTab.SetFldValue("RuleId", x.RuleId, x.OldId, index);
         subTab.SetFldValue("RttIdDest", x.FillManner.RttIdDest, index, false);
         subTab.SetFldValue("SDts", x.Dts, index, false);
         subTab.SetFldValue("JoinCond", x.JoinCond, index, false);
@@ -591,7 +591,7 @@ public class cRuleQryRepo:BOSet
             if (ret)
             {
                 // Saved state is applied only after a successful commit.
-                x.ApplyChangedAfterSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return ret;
         }
@@ -688,7 +688,7 @@ public class cRuleQryRepo:BOSet
             bool ret = base.CommitTrans(ref locTrans);
             if (ret)
             {
-                x.ApplyChangedAfterSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return ret;
         }

@@ -119,7 +119,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
         int irow = 0;
         BOTable rtbl = SubTable("ES_RuleUpd");
 
-        rtbl.SetFldValue("RuleId", rule.RuleId, rule.hko, irow);
+        rtbl.SetFldValue("RuleId", rule.RuleId, rule.OldId, irow);
         rtbl.SetFldValue("DtIdDest", rule.DtIdDest, irow, forceSet: true);
 
         
@@ -132,7 +132,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             // Row i follows SetManner order. FldName and BaseType are not written here; they are
             // read back as isRela fields.
             rtbl = SubTable("ES_URuleFill");
-            rtbl.SetFldValue("RuleId", rule.RuleId, rule.hko, i);
+            rtbl.SetFldValue("RuleId", rule.RuleId, rule.OldId, i);
             rtbl.SetFldValue("FldIdDest", su.FldIdDest, i, forceSet: true);
             rtbl.SetFldValue("Expr", su.Expr, i, forceSet: true);
             rtbl.SetFldValue("IsUnique", su.IsUnique?1:0, i, forceSet: true);
@@ -156,7 +156,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             aqw(x, x.SetManner);//增数据增改设置的名称
 
             //摘要内容：反映增、改设置
-            x.RuleSpec = x.azg(this.m_oConnState);
+            x.RuleSpec = x.GetSpecXml(this.m_oConnState);
             if (x.ErrInfo.HasError())
             {
                 this.SetErr(x.ErrInfo);
@@ -270,7 +270,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             aqw(x, x.SetManner);//增数据增改设置的名称
 
             //摘要内容：反映增、改设置
-            x.RuleSpec = x.azg(this.m_oConnState, replaceDtName, replaceFldNames);
+            x.RuleSpec = x.GetSpecXml(this.m_oConnState, replaceDtName, replaceFldNames);
             if (x.ErrInfo.HasError())
             {
                 // Replace arguments are only passed by bulk refreshes, so the rule's RtId and name

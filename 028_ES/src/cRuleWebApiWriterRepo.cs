@@ -127,7 +127,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
 
         // 保存规则约定到ES_RuleWebApiWriter表
         BOTable sbt = SubTable("ES_RuleWebApiWriter");
-        sbt.SetFldValue("RuleId", x.RuleId, x.OldRuleId, rowIdx);
+        sbt.SetFldValue("RuleId", x.RuleId, x.OldId, rowIdx);
 
         sbt.SetFldValue("WebApiIdDest", x.WebApiIdDest);
 
@@ -142,7 +142,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
         for (int i = 0; i < x.FillManner.Count; i++)
         {
             rt = x.FillManner.Item(i);
-            sbt.SetFldValue("RuleId", x.RuleId, x.OldRuleId, i);
+            sbt.SetFldValue("RuleId", x.RuleId, x.OldId, i);
             sbt.SetFldValue("RtfIdDest", rt.WebApiApiFIdDest, i);
             sbt.SetFldValue("Expr", rt.Expr, i);
 
@@ -189,7 +189,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             // Change marks are cleared only after a successful commit, so a failed save leaves x
             // still marked as changed.
             if (ret)
-                x.Clear_Modif();
+                x.__n280381b4c8703632d91e387f();
 
             return ret;
         }
@@ -323,7 +323,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
 
             bool ret = CommitTrans(ref flag);
             if (ret)
-                x.Clear_Modif();
+                x.__n280381b4c8703632d91e387f();
 
             return ret;
 

@@ -281,13 +281,13 @@ public class cRuleInsDT : cRuleBase
             case Enum_RuleType.eRuleMail:
                 hash.Add(cst_SysFld_AppId, cst_SysVar_AppId);
                 hash.Add("CreTime", SqlHelper.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime, DBMSType2));
-                hash.Add("EmType", ((int)Enum_RuleEmType.rmtSend).ToString());
+                hash.Add("EmType", ((int)CESEnum_mailType.emDm).ToString());
                 hash.Add("RcId", cst_SysVar_RcId);
                 break;
             case Enum_RuleType.eRuleSms:
                 hash.Add(cst_SysFld_AppId, cst_SysVar_AppId);
                 hash.Add("CreTime", SqlHelper.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime, DBMSType2));
-                hash.Add("SmType", ((int)Enum_RuleSmType.rmtToClient).ToString());
+                hash.Add("SmType", ((int)CESEnum_SmType.smDm).ToString());
                 hash.Add("Pri", "3");
                 hash.Add("RelaId", cst_SysVar_RcId);
                 break;

@@ -175,7 +175,7 @@ namespace ESBaseCore
             x.RuleId = MainTable.GetFldValue<string>("RuleId", index);
             // The original id and name are kept so _SetBO can pass them as old values when the key
             // or name is changed.
-            x.RuleId_0 = x.RuleId;
+            x.OldId = x.RuleId;
             x.RtId = MainTable.GetFldValue<string>("RtId", index);
             x.RuleName = MainTable.GetFldValue<string>("RuleName", index);
             x.RuleName_0 = x.RuleName;
@@ -317,7 +317,7 @@ namespace ESBaseCore
             // this one.
             ClearValues();
             int index = 0;
-            MainTable.SetFldValue("RuleId", x.RuleId, x.RuleId_0, index, null);
+            MainTable.SetFldValue("RuleId", x.RuleId, x.OldId, index, null);
             // RtId is passed as its own old value, so the template of a rule is treated as
             // unchanged on save.
             MainTable.SetFldValue("RtId", x.RtId, x.RtId, index, null);
@@ -360,7 +360,7 @@ namespace ESBaseCore
             }
 
             dt = SubTable("ES_RuleProcedure");
-            dt.SetFldValue("RuleId", x.RuleId, x.RuleId_0, index);
+            dt.SetFldValue("RuleId", x.RuleId, x.OldId, index);
             dt.SetFldValue("RttIdDest", x.RttIdDest, index);
             dt.SetFldValue("SDts", x.Dts, index);
             dt.SetFldValue("JoinCond", x.JoinCond, index);
@@ -607,7 +607,7 @@ namespace ESBaseCore
                 bool result = CommitTrans(ref cmtTrans);
                 if (result)
                 {
-                    x.ClearNewFlag();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 return result;
             }
@@ -684,7 +684,7 @@ namespace ESBaseCore
                 bool result = CommitTrans(ref cmtTrans);
                 if (result)
                 {
-                    x.ClearNewFlag();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 
                 return result;

@@ -12,7 +12,7 @@ namespace ESCore
     public class SqlObjectInfo
     {
         /// <summary>
-        /// RealObjName adds this prefix, e.g. Name "Calc" gives "ES_Res_Calc".
+        /// Alias adds this prefix, e.g. Name "Calc" gives "ES_Res_Calc".
         /// </summary>
         private const string aTmpProcName_Pre = "ES_Res_"; // 辨识为临时解析器存储过程
 
@@ -20,14 +20,14 @@ namespace ESCore
         public string Name = "";
         public string RecordsetCols = "";
 
-        internal string RealObjName { get { return aTmpProcName_Pre + this.Name; } }
+        internal string Alias { get { return aTmpProcName_Pre + this.Name; } }
 
         #region 设置类型
         /// <summary>
         /// Takes the short codes P, FN, TF and IF, trimmed and case-sensitive. Any other code
         /// throws ESCustomedException.
         /// </summary>
-        internal void SetType2(string abbreType)
+        internal void SetTypeSub(string abbreType)
         {
             switch (abbreType.Trim())
             {
@@ -52,7 +52,7 @@ namespace ESCore
         /// Matching ignores case. FUNCTION becomes TF only when isTable is "YES" in any case, and
         /// FN otherwise.
         /// </summary>
-        internal void SetType1(string strType, string isTable)
+        internal void SetTypeSub(string strType, string isTable)
         {
             switch (strType.Trim().ToUpper())
             {
@@ -75,7 +75,7 @@ namespace ESCore
         /// P and F are matched without regard to case. F becomes TF only when intType equals
         /// esTableFun, and FN otherwise.
         /// </summary>
-        internal void SetType3(string strType, int intType)
+        internal void SetTypeSubPostgreSQL(string strType, int intType)
         {
             switch (strType.Trim().ToUpper())
             {
@@ -95,9 +95,9 @@ namespace ESCore
         }
 
         /// <summary>
-        /// Same mapping as SetType3.
+        /// Same mapping as SetTypeSubPostgreSQL.
         /// </summary>
-        internal void SetType4(string strType, int intType)
+        internal void SetTypeSubKingbase(string strType, int intType)
         {
             switch (strType.Trim().ToUpper())
             {
@@ -119,13 +119,13 @@ namespace ESCore
         #endregion
 
         /// <summary>
-        /// True for IF and TF, false for FN; KindScalarFunction covers FN.
+        /// True for IF and TF, false for FN; IsFunctionScalar covers FN.
         /// </summary>
-        internal bool KindFunction { get { return this.Type == Enum_SqlObjectType.IF || this.Type == Enum_SqlObjectType.TF; } }
+        internal bool IsFunctionTable { get { return this.Type == Enum_SqlObjectType.IF || this.Type == Enum_SqlObjectType.TF; } }
 
-        internal bool KindScalarFunction { get { return this.Type == Enum_SqlObjectType.FN; } }
+        internal bool IsFunctionScalar { get { return this.Type == Enum_SqlObjectType.FN; } }
 
-        internal bool KindProcedure { get { return this.Type == Enum_SqlObjectType.P; } }
+        internal bool IsProcedure { get { return this.Type == Enum_SqlObjectType.P; } }
 
     }
 

@@ -145,7 +145,7 @@ namespace ESCore
             int i = 0;
             BOTable oSub = null;
             oSub = this.SubTable("ES_RuleNewWord");
-            oSub.SetFldValue("RuleId", obj.RuleId, obj.RuleIdOld, i);
+            oSub.SetFldValue("RuleId", obj.RuleId, obj.OldId, i);
             oSub.SetFldValue("RtIdDest", obj.RtIdDest, i, false, null, Enum_FldValueState.normal, true, false, true);
             // Stored as 1/0, matching how m_CurObj reads them back.
             oSub.SetFldValue("DistinctFromSelf", obj.DistinctFromSelf ? 1 : 0, i, false, null, Enum_FldValueState.normal, true, false, true);
@@ -156,7 +156,7 @@ namespace ESCore
             for (int j = 0; j < obj.FillManner.Count; j++)
             {
                 fill = obj.FillManner.Item(j);
-                oSub.SetFldValue("RuleId", obj.RuleId, obj.RuleIdOld, j);
+                oSub.SetFldValue("RuleId", obj.RuleId, obj.OldId, j);
                 oSub.SetFldValue("RtfIdDest", fill.RtfIdDest, j, false, null, Enum_FldValueState.normal, true, false, true);
                 oSub.SetFldValue("Expr", fill.Expr, j, false, null, Enum_FldValueState.normal, true, false, true);
                 oSub.SetFldValue("IfIndex", fill.IfIndex ? 1 : 0, j, false, null, Enum_FldValueState.normal, true, false, true);
@@ -212,7 +212,7 @@ namespace ESCore
                 {
                     // State is reset only after a successful commit, so a failed save leaves the
                     // object's state as it was.
-                    x.ResetState(); // 重置一下相关属性
+                    x.__n280381b4c8703632d91e387f(); // 重置一下相关属性
                 }
                 return ifSucc;
             }
@@ -349,7 +349,7 @@ namespace ESCore
                 bool ifSucc = this.CommitTrans(ref ifTrans);
                 if (ifSucc)
                 {
-                    x.ResetState();     // 设置为已经是数据中的旧值
+                    x.__n280381b4c8703632d91e387f();     // 设置为已经是数据中的旧值
                 }
 
                 return ifSucc;
@@ -445,7 +445,7 @@ namespace ESCore
                 if (!containDisabled)
                 {
                     // Op is compared as text with "not like" against the disabled value.
-                    this.MainTable.SetFilter("Op", ((int)Enum_RuleOp.禁用).ToString(), "not like");
+                    this.MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
                 }
 
                 // 读取，读出的第一条记录即缺省为当前有效记录

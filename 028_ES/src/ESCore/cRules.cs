@@ -62,7 +62,7 @@ namespace ESCore
         {
             foreach (cRuleBase item in this)
             {
-                if (!string.IsNullOrEmpty(item.SpecParam))
+                if (!string.IsNullOrEmpty(item.m_oRuleSpec_Pro))
                 {
                     return true;
                 }

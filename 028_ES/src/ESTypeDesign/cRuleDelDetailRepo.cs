@@ -90,7 +90,7 @@ namespace ESTypeDesign
 
             int row = 0;
             BOTable oTab = this.SubTable(ESCst.cst_SysTab_RuleDelDetail);
-            oTab.SetFldValue(ESCst.cst_FldName_RuleId, x.RuleId, x.RuleIdOld, row, null, Enum_FldValueState.normal, true, false);
+            oTab.SetFldValue(ESCst.cst_FldName_RuleId, x.RuleId, x.OldId, row, null, Enum_FldValueState.normal, true, false);
             oTab.SetFldValue("RtIdDest", x.RtIdDest, row, false);
             oTab.SetFldValue("DtIdDest", x.DtIdDest, row, false);
 
@@ -338,7 +338,7 @@ namespace ESTypeDesign
                 // Disabled rules are dropped by a "not like" match of Op against the disabled
                 // value.
                 if (!containDisabled)
-                    this.MainTable.SetFilter(ESCst.cst_FldName_Op, ((int)Enum_RuleOp.disabled).ToString(), "not like");
+                    this.MainTable.SetFilter(ESCst.cst_FldName_Op, ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
 
                 // Null means the query failed. No matches give an empty collection.
                 if (!this.GetList(true, false, "", false, "", "", false))

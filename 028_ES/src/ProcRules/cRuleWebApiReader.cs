@@ -164,7 +164,7 @@ namespace ProcRules
             }
         }
 
-        internal string GetSpec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             try
             {
@@ -749,7 +749,7 @@ namespace ProcRules
 
         #region 【2、运行时取sql】
 
-        internal string GetSql_ExecCond(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenExecConSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             // Each condition getter returns "" when its text is empty, so callers can use "" to
             // mean no condition.
@@ -758,14 +758,14 @@ namespace ProcRules
             return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
-        internal string GetSql_StartCond(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenStartCondSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             if (string.IsNullOrEmpty(StartCondText)) return "";
             string s = StartCondText;
             return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
-        internal string GetSql_StopCond(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenStopCondSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             if (string.IsNullOrEmpty(StopCondText)) return "";
             string s = StopCondText;

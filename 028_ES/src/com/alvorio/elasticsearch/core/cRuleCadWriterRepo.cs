@@ -134,7 +134,7 @@ namespace com.alvorio.elasticsearch.core
             //ES1
             int iRow = 0;
             BOTable bot = this.SubTable("ES_CAXWriter");
-            bot.SetFldValue("ruleId", (object)o.RuleId, (object)o.hko, iRow, null, Enum_FldValueState.normal, true, false);
+            bot.SetFldValue("ruleId", (object)o.RuleId, (object)o.OldId, iRow, null, Enum_FldValueState.normal, true, false);
 
             bot.SetFldValue("caxDocType", (int)(o.CaxDocType), iRow);
             bot.SetFldValue("targetDt", o.TargetDt, iRow);

@@ -37,7 +37,7 @@ namespace com.alvorio.elasticsearch.core
         /// plus a "cond" child only when ExecCond is set. On error it returns "" and sets the
         /// error.
         /// </summary>
-        internal string GetSpec_(CESTypeConnState connState, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenSpec_(CESTypeConnState connState, string replaceDtName = "", string replaceFldNames = "")
         {
             try
             {

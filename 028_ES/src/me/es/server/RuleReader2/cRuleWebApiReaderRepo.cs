@@ -261,7 +261,7 @@ namespace me.es.server.RuleReader2
             // Id_0 and RuleName_0 keep the stored key values. setBO_toDR passes them next to the
             // current RuleId and RuleName, so they must match what is in the database whenever an
             // existing rule is saved.
-            zfrbo.Id_0 = zfrbo.RuleId;
+            zfrbo.OldId = zfrbo.RuleId;
 
             zfrbo.RtId = MainTable.GetFldValue<string>("RtId", rowIdx);
             zfrbo.RuleName = MainTable.GetFldValue<string>("RuleName", rowIdx);
@@ -443,7 +443,7 @@ namespace me.es.server.RuleReader2
             // below start again at index 0 and the tables hold only this rule.
             ClearValues();
             int rowIdx = 0;
-            MainTable.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.Id_0, rowIdx, null);
+            MainTable.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.OldId, rowIdx, null);
             MainTable.SetFldValue("RtId", zfrbo.RtId, zfrbo.RtId, rowIdx, null);
             MainTable.SetFldValue("RuleName", zfrbo.RuleName, zfrbo.RuleName_0, rowIdx, null);
 
@@ -490,7 +490,7 @@ namespace me.es.server.RuleReader2
 
             //query
             dt = SubTable("ES_RuleWebApiReader");
-            dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.Id_0, rowIdx, null);
+            dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.OldId, rowIdx, null);
             dt.SetFldValue("RttIdDest", zfrbo.FillManner.RttIdDest, rowIdx, false, null);
             dt.SetFldValue("WebApiIdDest", zfrbo.WebApiIdDest, rowIdx, false, null);
             dt.SetFldValue("SDts", zfrbo.Dts, rowIdx, false, null);
@@ -598,7 +598,7 @@ namespace me.es.server.RuleReader2
             for (int i = 0; i < zfrbo.FillMannerReq.Count; i++)
             {
                 rfa = zfrbo.FillMannerReq.Item(i);
-                dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.Id_0, i, null);
+                dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.OldId, i, null);
                 dt.SetFldValue("RtfIdDest", rfa.WebApiApiFIdDest, i, false, null);
                 dt.SetFldValue("Expr", rfa.Expr, i, false, null);
             }
@@ -1030,7 +1030,7 @@ namespace me.es.server.RuleReader2
                 // Op is compared as text: rules whose Op matches the numeric value of Disabled are
                 // left out unless containDisabled is set.
                 if (!containDisabled)
-                    MainTable.SetFilter("Op", ((int)Enum_RuleOp.Disabled).ToString(), "not like");
+                    MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
 
                 if (!GetList(true))
                     return null;
