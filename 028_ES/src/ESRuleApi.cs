@@ -320,7 +320,7 @@ public class cRuleWebApiWriter : cRuleBase
             if (!String.IsNullOrEmpty(this.ExecCond))
             {
                 XmlElement eleCond = (XmlElement)(eleSpecs.AppendChild(m_xmllUtil.CreateElement("cond")));
-                eleCond.InnerXml = gens_checkExecCond(st, replaceDtName, replaceFldNames);
+                eleCond.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
 
             return eleSpecs.OuterXml;
@@ -435,7 +435,7 @@ public class cRuleWebApiWriter : cRuleBase
             stemp = "F" + fillApi_fill.WebApiApiFIdDest.ToString();
 
             _ParseExpression(ref this.m_oAllExpr, fillApi_fill.Expr,
-                fillApi_fill.BaseType,
+                (ClESRule.ESRuleDataType)fillApi_fill.BaseType,
                 ref finalSql, ref bHasTableRef, ref eleSpec);
 
 
@@ -447,7 +447,7 @@ public class cRuleWebApiWriter : cRuleBase
             eleFld.SetAttribute("fldName", fillApi_fill.WebApiFldName);
             eleFld.SetAttribute("finalSql", finalSql);
             eleFld.AppendChild(eleSpec);//子元素加进去
-            m_ReplaceVarInXmlString(eleFld, "select");
+            Add2AllExpr_(eleFld, "select");
 
             // Dictionary.Add throws on a duplicate key, so two entries with the same destination
             // id fail here. m_PreSpecs then catches the error and returns "".
@@ -505,7 +505,7 @@ public class cRuleWebApiWriter : cRuleBase
         }
 
 
-        m_ReplaceVarInXmlString(strSql, "where");
+        Add2AllExpr_(strSql, "where");
 
     }//function
 

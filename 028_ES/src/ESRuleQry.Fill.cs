@@ -29,6 +29,10 @@ public class ESRuleQry_FillItem
     /// </summary>
     public int SheetId;
     internal bool IsConstFormula = false;
+    /// <summary>
+    /// 表达式解析后的SQL片段
+    /// </summary>
+    internal string ExprInSql = "";
 
 }
 
@@ -51,6 +55,10 @@ public class ESRuleQry_FillSet:BOList<ESRuleQry_FillItem>
     //清除前是否先取消过滤
     public bool UnFilterBeforeClear = false;
     internal bool IfEnableUserFormula = false;
+    /// <summary>
+    /// 填充表达式中含分组函数
+    /// </summary>
+    internal bool HasAggregate = false;
     /// <summary>
     /// 是否 有 等于
     /// </summary>

@@ -375,9 +375,9 @@ public static class RulePubFunc
         string key = "";
         for (int i = 0; i < rsTmp.fieldCount; i++)
         {
-            key = "{" + rsTmp.fieldName[i] + "}";
+            key = "{" + rsTmp.get_fieldName(i) + "}";
             if (!hUserInfo.ContainsKey(key))
-                hUserInfo.Add(key, rsTmp.fields[i]);
+                hUserInfo.Add(key, rsTmp.get_fields(i));
 
             //SM4加密后的用户密码如果是以16进制存储的话是以字母开头
             if (key == cst_SysVar_userPwd)

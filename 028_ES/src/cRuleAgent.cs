@@ -1185,7 +1185,7 @@ public class cRuleAgent:BaseDBOperator
         {
             return false;
         }
-        if (m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.axa() == 0)
+        if (m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.GetFirstHeadMarkIndex() == 0)
         {
             return false;
         }
@@ -1564,7 +1564,7 @@ public class cRuleAgent:BaseDBOperator
         string cboName = cboPrefix;
         bool byCell = false;
         bool hasMatchOp = m_oRuleQry.FillManner.HasMatchOp;
-        if (hasMatchOp && m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.axa() == 0)
+        if (hasMatchOp && m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.GetFirstHeadMarkIndex() == 0)
         {
             byCell = true;
         }
@@ -2417,7 +2417,7 @@ public class cRuleAgent:BaseDBOperator
         dtm.SetTableName(m_oRuleQry.DestTabLocalName, "", "", "", "");
         dtm.AddField("kk", ESDataTypes.esString, "", "", 0, true);
         dtm.AddField("rn", ESDataTypes.esInteger);
-        bool crossByHead= m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.axa()==0;
+        bool crossByHead= m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.GetFirstHeadMarkIndex()==0;
         if (m_oRuleQry.FillManner.DestTabStyle!=CESEnum_TabStyle.cross || crossByHead== true)
         {
             dtm.AddField("cn", ESDataTypes.esInteger);

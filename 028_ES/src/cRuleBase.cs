@@ -1366,7 +1366,7 @@ public class cRuleBase : BOItem
         }
     }
 
-    private bool HasGroupByItem_(XmlElement oRoot)
+    protected bool HasGroupByItem_(XmlElement oRoot)
     {
         // True when any descendant, not the node itself, is a group function with ifgrpby=1.
         // IsAggregateItem_ checks the node itself.
@@ -2742,7 +2742,7 @@ public class cRuleBase : BOItem
             changedName = (replaceOriginalName != replaceTargetName);
             if (changedName)
             {
-                DBTables.che(replaceOriginalName, replaceTargetName);
+                DBTables.ChangeKey(replaceOriginalName, replaceTargetName);
             }
         }
         if (!string.IsNullOrEmpty(replaceFldNames))

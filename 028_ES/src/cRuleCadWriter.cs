@@ -644,7 +644,7 @@ public class cRuleCadWriter : cRuleBase
         fldNode.SetAttribute("finalSql", strFinalSql);
         m_xmllUtil.LoadXml(strPath);
         fldNode.AppendChild(m_xmllUtil.DocumentElement);
-        aph(fldNode, "select");
+        Add2AllExpr_(fldNode, "select");
 
         key = wrapFieldName(fldId);
         // Dictionary.Add throws on a key that is already present, so two fills with the same
@@ -655,7 +655,7 @@ public class cRuleCadWriter : cRuleBase
         exml = strPath;
         // hasGroupFn comes from the parsed node and feeds fill.HasGrpFunc, which later chooses
         // HAVING or WHERE for match conditions.
-        hasGroupFn = apj(fldNode);
+        hasGroupFn = HasGroupByItem_(fldNode);
     }
 
     /// <summary>
@@ -710,7 +710,7 @@ public class cRuleCadWriter : cRuleBase
             lstHaving.Add(strSqlHav);
         }
 
-        aph(finalSql, "where");
+        Add2AllExpr_(finalSql, "where");
 
         #endregion
     }
@@ -765,7 +765,7 @@ public class cRuleCadWriter : cRuleBase
                 m_xmllUtil.LoadXml(strPath);
                 root.AppendChild(m_xmllUtil.DocumentElement);
 
-                aph(root, "match");
+                Add2AllExpr_(root, "match");
 
                 finalCol = strfinalSql;
 

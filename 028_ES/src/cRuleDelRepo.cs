@@ -429,14 +429,14 @@ public class cRuleDelDetail : cRuleBase
         try
         {
             _PreCompile(st, replaceDtName, replaceFldNames);
-            XmlElement root = m_oDocRet.CreateElement("specs");
+            XmlElement root = m_xmllUtil.CreateElement("specs");
 
             string sql, sqlPic, sqlLink, backsql, sqlResave;
             XmlElement nodeSpec = null;
 
             // The first spec is for the application store (usedb 0). The second, below, is for the
             // database (usedb 1) and is generated in form-data mode.
-            nodeSpec = m_oDocRet.CreateElement("spec");
+            nodeSpec = m_xmllUtil.CreateElement("spec");
             root.AppendChild(nodeSpec);  //应用库
             nodeSpec.SetAttribute("usedb", "0");
             _GenOneSpec(out sql, out sqlPic, out sqlLink, out backsql, out sqlResave, false);
@@ -453,7 +453,7 @@ public class cRuleDelDetail : cRuleBase
                 nodeSpec.SetAttribute("sqlResave", sqlResave);
             getSpec_(ref nodeSpec);
 
-            nodeSpec = m_oDocRet.CreateElement("spec");
+            nodeSpec = m_xmllUtil.CreateElement("spec");
             root.AppendChild(nodeSpec);  //数据库
             nodeSpec.SetAttribute("usedb", "1");
             _GenOneSpec(out sql, out sqlPic, out sqlLink, out backsql, out sqlResave, true);
@@ -471,8 +471,8 @@ public class cRuleDelDetail : cRuleBase
 
             if (!string.IsNullOrEmpty(ExecCond))
             {
-                XmlNode nodeCond = root.AppendChild(m_oDocRet.CreateElement("cond"));
-                nodeCond.InnerXml = _getExecSQL(st, replaceDtName, replaceFldNames);
+                XmlNode nodeCond = root.AppendChild(m_xmllUtil.CreateElement("cond"));
+                nodeCond.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
 
             return root.OuterXml;
@@ -653,7 +653,7 @@ public class cRuleDelDetail : cRuleBase
             desc = desc + sCRLF + sDesc2;
         string sDesc3 = _makeDesc_ExecCond(ExecCond, ref desc);
 
-        XmlElement nodeRuleDesc = m_oDocRet.CreateElement("desc");
+        XmlElement nodeRuleDesc = m_xmllUtil.CreateElement("desc");
         nodeRuleDesc.SetAttribute("txt", desc);
         // Table and record type names are shown in red, and conditions in green.
         if (!string.IsNullOrEmpty(DtNameDest))

@@ -708,7 +708,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
 
         XmlElement mannerNode = (XmlElement)ruleNode.SelectSingleNode("Manners");
         // Fill entries are parsed against the destination table's fields.
-        x.SetManner.ank(mannerNode, table.Fields);
+        x.SetManner.LoadFromConfigNode(mannerNode, table.Fields);
         x.MakeDesc();
 
         if (x.ExistsInDB)

@@ -38,7 +38,7 @@ public class cRuleInsDetail : cRuleBase
             return;
 
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
-        SetManner._ReplaceNameInContent(replaceDtName, replaceFldNames);
+        SetManner.updateExpr(replaceDtName, replaceFldNames);
         if (!string.IsNullOrEmpty(Matcher))
             Matcher = m_oExp.ChangeExpWithNewDtDfNames(replaceDtName, replaceFldNames, Matcher);
         ChangDtNameWithNewOne_(ref DtNameDest, replaceDtName, false);
@@ -63,11 +63,11 @@ public class cRuleInsDetail : cRuleBase
         try
         {
             _PreCompile(st, replaceDtName, replaceFldNames);
-            XmlElement root = m_oDocRet.CreateElement("specs");
+            XmlElement root = m_xmllUtil.CreateElement("specs");
             for (int useDb = 0; useDb <= 1; useDb++)
             {
                 string sql, sqlResave;
-                XmlElement nodeSpec = m_oDocRet.CreateElement("spec");
+                XmlElement nodeSpec = m_xmllUtil.CreateElement("spec");
                 root.AppendChild(nodeSpec);
                 nodeSpec.SetAttribute("usedb", useDb.ToString());
                 _GenOneSpec(out sql, out sqlResave, useDb == 1);
@@ -80,7 +80,7 @@ public class cRuleInsDetail : cRuleBase
 
             if (!string.IsNullOrEmpty(ExecCond))
             {
-                XmlNode nodeCond = root.AppendChild(m_oDocRet.CreateElement("cond"));
+                XmlNode nodeCond = root.AppendChild(m_xmllUtil.CreateElement("cond"));
                 nodeCond.InnerXml = _getExecSQL(st, replaceDtName, replaceFldNames);
             }
             return root.OuterXml;
@@ -161,7 +161,7 @@ public class cRuleInsDetail : cRuleBase
         desc = desc + sCRLF + GetErrMsg(35806) + sCRLF + SetManner.Desc;
         string sDesc3 = _makeDesc_ExecCond(ExecCond, ref desc);
 
-        XmlElement nodeRuleDesc = m_oDocRet.CreateElement("desc");
+        XmlElement nodeRuleDesc = m_xmllUtil.CreateElement("desc");
         nodeRuleDesc.SetAttribute("txt", desc);
         if (!string.IsNullOrEmpty(RtNameDest))
             _makeDesc_newRGBNode(ref nodeRuleDesc, RtNameDest, 255, 0, 0);
@@ -197,7 +197,7 @@ public class cRuleInsDetail : cRuleBase
         node.SetAttribute("RtNameDest", RtNameDest);
         node.SetAttribute("DtNameDest", DtNameDest);
         node.SetAttribute("Matcher", Matcher);
-        node.AppendChild(SetManner.getXmlBySelf(doc));
+        node.AppendChild(SetManner.SaveAsConfigNode(doc));
         return node;
     }
 }

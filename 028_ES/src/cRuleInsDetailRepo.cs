@@ -157,7 +157,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             cRuleBase baseRule = x;
             PrepareSave_(ref baseRule);
-            ValidateManner(x, x.SetManner);
+            _CheckUpdRtDataEncrypt(x, x.SetManner);
             x.RuleSpec = x.GenSpec(m_oConnState, "", "");
             // Errors from preparation, fill validation and spec generation are all gathered into
             // ErrInfo and checked once, before anything is written.
@@ -280,7 +280,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             cRuleBase baseRule = x;
             PrepareSave_(ref baseRule);
-            ValidateManner(x, x.SetManner);
+            _CheckUpdRtDataEncrypt(x, x.SetManner);
             // The replace arguments are passed to spec generation, so a renamed table or field can
             // be written into the regenerated spec.
             x.RuleSpec = x.GenSpec(m_oConnState, replaceDtName, replaceFldNames);
@@ -501,7 +501,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
         XmlElement vNode = (XmlElement)rule.SelectSingleNode("Manners");
         // Fills are read against the destination table's fields.
-        bo.SetManner.LoadFromXml(vNode, tbl.Fields);
+        bo.SetManner.LoadFromConfigNode(vNode, tbl.Fields);
         
         
         bo.MakeDesc();

@@ -59,7 +59,7 @@ public class cRuleNewCase : cRuleBase
             return;
         }
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
-        FillManner._replaceNameInfo(replaceDtName, replaceFldNames);
+        FillManner.atn(replaceDtName, replaceFldNames);
 
         if (FillerRtfId != 0)
         {
@@ -132,7 +132,7 @@ public class cRuleNewCase : cRuleBase
             if (!String.IsNullOrEmpty(ExecCond))
             {
                 XmlNode cond_e = specs_e.AppendChild(m_xmllUtil.CreateElement("cond"));
-                cond_e.InnerXml = _getExecCondSpec_(st, replaceDtName, replaceFldNames);
+                cond_e.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
             return specs_e.OuterXml;
         }
@@ -271,7 +271,7 @@ public class cRuleNewCase : cRuleBase
                 fldalias_ = "F" + fillmanner_.RtfIdDest.ToString();
             }
 
-            _ParseExpression(ref m_oAllExpr, fillmanner_.Expr, fillmanner_.BaseType, ref isql_, ref bAggregate, ref fldmap_param_e_);
+            _ParseExpression(ref m_oAllExpr, fillmanner_.Expr, (ClESRule.ESRuleDataType)fillmanner_.BaseType, ref isql_, ref bAggregate, ref fldmap_param_e_);
             item_e_ = m_xmllUtil.CreateElement("fld");
             item_e_.SetAttribute("baseType", ((int)fillmanner_.BaseType).ToString());
             item_e_.SetAttribute("expr", fillmanner_.Expr);
@@ -279,7 +279,7 @@ public class cRuleNewCase : cRuleBase
             item_e_.SetAttribute("fldName", fillmanner_.FldName);
             item_e_.SetAttribute("finalSql", isql_);
             item_e_.AppendChild(fldmap_param_e_);
-            adjustSqlByParam(item_e_, "select");
+            Add2AllExpr_(item_e_, "select");
             fldmap1fact_.Add(fldalias_, isql_);
         }
     }
@@ -386,7 +386,7 @@ public class cRuleNewCase : cRuleBase
         specs_e.SetAttribute("RuleRemark", RuleRemark);
         specs_e.SetAttribute("ReSave", ReSave ? "1" : "0");
         specs_e.SetAttribute("ExecCond", ExecCond);
-        specs_e.AppendChild(FillManner._exportInXmlStruct(doc));
+        specs_e.AppendChild(FillManner.ato(doc));
         return specs_e;
     }
 }

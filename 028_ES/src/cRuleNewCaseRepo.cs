@@ -353,7 +353,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             cRuleBase basex = (cRuleBase)x;
             this.PrepareSave_(ref basex);
 
-            _validate(x);
+            _CheckFillRtDataEncrypt(x);
 
             x.RuleSpec = x._specFactory(m_oConnState);
 
@@ -489,7 +489,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             cRuleBase basex = (cRuleBase)x;
             this.PrepareSave_(ref basex);
 
-            _validate(x);
+            _CheckFillRtDataEncrypt(x);
 
             x.RuleSpec = x._specFactory(m_oConnState, replaceDtName, replaceFldNames);
 
@@ -661,8 +661,8 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
                 fldname = rft.GetFldText(ESDBNames.Fld_FldName, i);
                 if (x.FillerRtfId == rftid)
                 {
-                    x.FillerRtfFldName = fldname;
-                    x.FillerRtName = dtname;
+                    x.m_rtfName = fldname;
+                    x.m_DTName = dtname;
                 }
 
                 // Only the first fill entry with this field id receives the table name.
@@ -718,7 +718,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         x.FillerType = Pubfunc.getNodeAttr(ele, "FillerType", 0);
         x.IfQuickOpen = Pubfunc.getNodeAttr(ele, "IfQuickOpen", 0) != 0;
         x.AutoCommit = Pubfunc.getNodeAttr(ele, "AutoCommit", 0) != 0;
-        x.FillerRtfFldName = Pubfunc.getNodeAttr(ele, "rtfName", "");
+        x.m_rtfName = Pubfunc.getNodeAttr(ele, "rtfName", "");
         x.RuleRemark = Pubfunc.getNodeAttr(ele, "RuleRemark", "");
         x.ReSave = Pubfunc.getNodeAttr(ele, "ReSave", 0) != 0;
         x.ExecCond = Pubfunc.getNodeAttr(ele, "ExecCond", "");
@@ -729,11 +729,11 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         int rtfId = 0;
         // The filler field is resolved within the source rtId. Without an rtfName, the FillerRtfId
         // already on the object is kept.
-        if (!String.IsNullOrEmpty(x.FillerRtfFldName))
+        if (!String.IsNullOrEmpty(x.m_rtfName))
         {
             rtfId = fldr.GetRtfIdByFieldName(
                 Pubfunc.getNodeAttr(ele, "DTName", ""),
-                x.FillerRtfFldName, rtId);
+                x.m_rtfName, rtId);
             x.FillerRtfId = rtfId;
         }
 

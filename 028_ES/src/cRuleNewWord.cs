@@ -189,7 +189,7 @@ public class cRuleNewWord : cRuleBase
             _PreCompile(st, replaceDtName, replaceFldNames);
 
             //build Spec
-            XmlElement xs = mcds.CreateElement("specs");
+            XmlElement xs = m_xmllUtil.CreateElement("specs");
             string selectstmt = "";
             XmlElement ele = null;
             //create select statements
@@ -201,9 +201,9 @@ public class cRuleNewWord : cRuleBase
             //cond value
             if (!string.IsNullOrEmpty(ExecCond))
             {
-                XmlNode xc = xs.AppendChild(this.mcds.CreateElement("cond"));
+                XmlNode xc = xs.AppendChild(this.m_xmllUtil.CreateElement("cond"));
                 // cond holds the rule content built with the same replacement names.
-                xc.InnerXml = this._ruleContentFactory(st, replaceDtName, replaceFldNames);
+                xc.InnerXml = this.GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
 
             return xs.OuterXml;
@@ -296,10 +296,10 @@ public class cRuleNewWord : cRuleBase
             // txt, pass and wele are overwritten by each parse. txt becomes both the column text
             // and the finalSql attribute.
             _ParseExpression(ref m_oAllExpr, ele.Expr,
-                ele.BaseType, ref txt, ref pass, ref wele, "");
+                (ClESRule.ESRuleDataType)ele.BaseType, ref txt, ref pass, ref wele, "");
 
             //field
-            xele = mcds.CreateElement("fld");
+            xele = m_xmllUtil.CreateElement("fld");
             xele.SetAttribute("baseType", ((int)ele.BaseType).ToString());
             xele.SetAttribute("expr", ele.Expr);
             xele.SetAttribute("fldIdDest", ele.RtfIdDest.ToString());
@@ -307,7 +307,7 @@ public class cRuleNewWord : cRuleBase
             xele.SetAttribute("finalSql", txt);
             xele.AppendChild(wele);
 
-            _buildTsqlComponents(xele, "select");
+            Add2AllExpr_(xele, "select");
             flds.Add(key, txt);
         }
     }
@@ -370,7 +370,7 @@ public class cRuleNewWord : cRuleBase
         string desc3 = _makeDesc_ExecCond(ExecCond,ref desc0);
 
 
-        XmlElement xe_desc = mcds.CreateElement("desc");
+        XmlElement xe_desc = m_xmllUtil.CreateElement("desc");
 
         xe_desc.SetAttribute("txt", desc0);
 

@@ -63,7 +63,7 @@ public class cRuleProcedure : cRuleBase {
         get {
             string s = "T" + RttIdDest.ToString();
             if (DestTabStyle == CESEnum_TabStyle.cross) {
-                s += "_" + m_oFillManner.GetNumOfFillFormCols().ToString();
+                s += "_" + m_oFillManner.GetFirstHeadMarkIndex().ToString();
             }
             return s;
         }
@@ -105,7 +105,7 @@ public class cRuleProcedure : cRuleBase {
         }
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-        FillManner._ReplaceNameInContent(replaceDtName, replaceFldNames);
+        FillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
         ParamSet._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
         if (!string.IsNullOrEmpty(StartCondText)) {
@@ -208,7 +208,7 @@ public class cRuleProcedure : cRuleBase {
 
             if (!string.IsNullOrEmpty(ExecCond)) {
                 XmlNode execNode = root.AppendChild(m_xmllUtil.CreateElement("cond"));
-                execNode.InnerXml = _GetExecCondSpec(st, replaceDtName, replaceFldNames);
+                execNode.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
 
             return root.OuterXml;
@@ -398,7 +398,7 @@ public class cRuleProcedure : cRuleBase {
         specFldNode.SetAttribute("id", "0");
         specFldNode.SetAttribute("name", "rn");
         specRttNode.AppendChild(specFldNode);
-        if (DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetNumOfFillFormCols() == 0) {
+        if (DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetFirstHeadMarkIndex() == 0) {
             specFldNode = m_xmllUtil.CreateElement("f");
             specFldNode.SetAttribute("id", "0");
             specFldNode.SetAttribute("name", "cn");
@@ -746,7 +746,7 @@ public class cRuleProcedure : cRuleBase {
             foreach (ESRuleQry_FillItem item in FillManner) {
                 item.ExprInSql = SqlObjectInfo.Alias + "." + item.Expr;
                 fldAlias = _getFillItemFldAlias(item);
-                if (DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetNumOfFillFormCols() != 0 || item.Op != Enum_RuleFillOp.esFillOpMatchWith) {
+                if (DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetFirstHeadMarkIndex() != 0 || item.Op != Enum_RuleFillOp.esFillOpMatchWith) {
                     select.Add(fldAlias, item.ExprInSql);
                 }
             }
@@ -840,11 +840,11 @@ public class cRuleProcedure : cRuleBase {
 
         string alias = getTabAlias_(enum_fromTableType.tbTempTable, RttIdDest, "");
         bool usesCn = false;
-        usesCn = DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetNumOfFillFormCols() == 0;
+        usesCn = DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetFirstHeadMarkIndex() == 0;
 
         string rnFld = alias + ".rn";
         select.Add("rn", rnFld);
-        if (FillManner.HasQuery_OnlyFillToFirstRecordBelonged || having.Count > 0) {
+        if (FillManner.HasAggregate || having.Count > 0) {
             groupBy.Add(rnFld);
         }
 
@@ -852,7 +852,7 @@ public class cRuleProcedure : cRuleBase {
         if (usesCn) {
             cnFld = alias + ".cn";
             select.Add("cn", cnFld);
-            if (FillManner.HasQuery_OnlyFillToFirstRecordBelonged || having.Count > 0) {
+            if (FillManner.HasAggregate || having.Count > 0) {
                 groupBy.Add(cnFld);
             }
         }
@@ -870,7 +870,7 @@ public class cRuleProcedure : cRuleBase {
                     _AddIsNull(item.BaseType, DBMSType2, ref fld);
                 }
                 cond = item.ExprInSql + "=" + fld;
-                if (item.OnlyFillToFirstRecordBelonged) {
+                if (item.Locked) {
                     if (!having.Contains(cond)) {
                         having.Add(cond);
                     }
@@ -890,7 +890,7 @@ public class cRuleProcedure : cRuleBase {
             return "";
         }
         string cond = StartCondText;
-        return _GetCondSpec(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
+        return GetConditonSpec_(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
     }
 
     internal string _TransStopCond2Spec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
@@ -898,7 +898,7 @@ public class cRuleProcedure : cRuleBase {
             return "";
         }
         string cond = StopCondText;
-        return _GetCondSpec(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
+        return GetConditonSpec_(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
     }
 
     public void MakeDesc() {
@@ -1059,7 +1059,7 @@ public class cRuleProcedure : cRuleBase {
         ruleNode.SetAttribute("DtNameDest", DtNameDest);
         ruleNode.SetAttribute("ExecCond", ExecCond);
         if (FillManner.Count > 0) {
-            ruleNode.AppendChild(FillManner.ToXml(doc));
+            ruleNode.AppendChild(FillManner.SaveManner(doc));
         }
         if (ParamSet.Count > 0) {
             ruleNode.AppendChild(ParamSet.ToXml(doc));

@@ -139,7 +139,7 @@ public class cRuleQry : cRuleBase
             string szTabName = "T" + m_oFillManner.RttIdDest.ToString();
             if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross)
             {
-                szTabName = szTabName + "_" + m_oFillManner.axa().ToString();
+                szTabName = szTabName + "_" + m_oFillManner.GetFirstHeadMarkIndex().ToString();
             }
             return szTabName;
         }
@@ -190,7 +190,7 @@ public class cRuleQry : cRuleBase
             return;
         }
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
-        m_oFillManner.axd(replaceDtName, replaceFldNames);
+        m_oFillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
 
         // ExecCondition
         if (!string.IsNullOrEmpty(this.ExecCondition))
@@ -566,7 +566,7 @@ public class cRuleQry : cRuleBase
         xmlRtt.AppendChild(xmlRtf);
 
         // Only a cross destination where axa() is 0 has a second key column, cn.
-        if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.axa() == 0)
+        if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.GetFirstHeadMarkIndex() == 0)
         {
             xmlRtf = m_xmllUtil.CreateElement("f");
             xmlRtf.SetAttribute("id", "0");
@@ -876,7 +876,7 @@ public class cRuleQry : cRuleBase
         {
             oFillItem = oFillItem_in;
             // Formula items are checked as strings whatever their field type.
-            oBaseType = oFillItem.Op == Enum_RuleFillOp.esFillOpSetFormula ? CESEnum_BaseType.esBaseTypeString : oFillItem.BaseType;
+            oBaseType = (ClESRule.ESRuleDataType)(oFillItem.Op == Enum_RuleFillOp.esFillOpSetFormula ? CESEnum_BaseType.esBaseTypeString : oFillItem.BaseType);
             if (!m_oExp.Verify(oBaseType, oFillItem.Expr, ref szExpSpec))
             {
                 throw new ESUserInputException(m_oExp.ErrDescription);
@@ -889,14 +889,14 @@ public class cRuleQry : cRuleBase
             // 处理函数表格
             getSql_procFuncTable(ref szExpTxt, ref dicFunc);
 
-            oFillItem.awx = szExpTxt;
+            oFillItem.ExprInSql = szExpTxt;
 
             // 设置字段别名
             szFinalAlias = getFinalAlias(oFillItem);
 
             // For a pivot destination the match fields are not selected. The rows are tied back
             // through the rn/cn keys added later instead.
-            if (m_oFillManner.DestTabStyle != CESEnum_TabStyle.cross || m_oFillManner.axa() != 0 || oFillItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
+            if (m_oFillManner.DestTabStyle != CESEnum_TabStyle.cross || m_oFillManner.GetFirstHeadMarkIndex() != 0 || oFillItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
             {
                 dicIn_Sel.Add(szFinalAlias, szExpTxt);
             }
@@ -909,11 +909,11 @@ public class cRuleQry : cRuleBase
             m_xmllUtil.LoadXml(szExpSpec);
             xmlFldSpec.AppendChild(m_xmllUtil.DocumentElement);
 
-            aph(xmlFldSpec, "select");
+            Add2AllExpr_(xmlFldSpec, "select");
 
-            if (!m_oFillManner.awz)
+            if (!m_oFillManner.HasAggregate)
             {
-                m_oFillManner.awz = apj(xmlFldSpec);
+                m_oFillManner.HasAggregate = HasGroupByItem_(xmlFldSpec);
             }
             // Per-item sort order only counts when no dropdown order is set. Otherwise the
             // dropdown order below is the only sort.
@@ -927,7 +927,7 @@ public class cRuleQry : cRuleBase
         {
             if (!string.IsNullOrEmpty(m_oFillManner.DropdownOrdBy))
             {
-                oBaseType = _getFldBaseType(m_oFillManner.DropdownOrdBy);
+                oBaseType = (ClESRule.ESRuleDataType)(_getFldBaseType(m_oFillManner.DropdownOrdBy));
                 if (!m_oExp.Verify(oBaseType, m_oFillManner.DropdownOrdBy, ref szExpSpec))
                 {
                     throw new ESUserInputException(m_oExp.ErrDescription);
@@ -940,10 +940,10 @@ public class cRuleQry : cRuleBase
                 xmlFldSpec.SetAttribute("finalSql", szExpTxt);
                 m_xmllUtil.LoadXml(szExpSpec);
                 xmlFldSpec.AppendChild(m_xmllUtil.DocumentElement);
-                aph(xmlFldSpec, "select");
-                if (!m_oFillManner.awz)
+                Add2AllExpr_(xmlFldSpec, "select");
+                if (!m_oFillManner.HasAggregate)
                 {
-                    m_oFillManner.awz = apj(xmlFldSpec);
+                    m_oFillManner.HasAggregate = HasGroupByItem_(xmlFldSpec);
                 }
                 szFinalAlias = szExpTxt;
                 dicIn_Sel.Add(szFinalAlias, szFinalAlias);
@@ -1052,7 +1052,7 @@ public class cRuleQry : cRuleBase
             listIn_Where.Add(szCaxDDS);
         }
 
-        aph(szExpUseAlias, "where");
+        Add2AllExpr_(szExpUseAlias, "where");
     }
 
     // 匹配回填条件处理
@@ -1064,12 +1064,12 @@ public class cRuleQry : cRuleBase
         }
         string szTmpTabAlias = getTabAlias_(enum_fromTableType.tbTempTable, m_oFillManner.RttIdDest, "");
         bool bIsPivot = false;
-        bIsPivot = m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.axa() == 0;
+        bIsPivot = m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.GetFirstHeadMarkIndex() == 0;
 
         // 构造select
         string szKeyAlias = szTmpTabAlias + ".rn";
         dicIn_Sel.Add("rn", szKeyAlias);
-        if (m_oFillManner.awz || listIn_Where.Count > 0)
+        if (m_oFillManner.HasAggregate || listIn_Where.Count > 0)
         {
             listIn_Having.Add(szKeyAlias);
         }
@@ -1079,7 +1079,7 @@ public class cRuleQry : cRuleBase
         {
             szKeyAlias2 = szTmpTabAlias + ".cn";
             dicIn_Sel.Add("cn", szKeyAlias2);
-            if (m_oFillManner.awz || listIn_Where.Count > 0)
+            if (m_oFillManner.HasAggregate || listIn_Where.Count > 0)
             {
                 listIn_Having.Add(szKeyAlias2);
             }
@@ -1105,10 +1105,10 @@ public class cRuleQry : cRuleBase
                 {
                     _AddIsNull(oFillItem.BaseType, this.DBMSType2, ref szSwcRtfFormal);
                 }
-                szWhereFormal = oFillItem.awx + "=" + szSwcRtfFormal;
+                szWhereFormal = oFillItem.ExprInSql + "=" + szSwcRtfFormal;
                 // Items flagged aww are matched in HAVING and their temp column is grouped. All
                 // others go to WHERE. Contains keeps duplicate terms out.
-                if (oFillItem.aww)
+                if (oFillItem.Locked)
                 {
                     if (!listIn_Where.Contains(szWhereFormal))
                     {
@@ -1475,7 +1475,7 @@ public class cRuleQry : cRuleBase
         xmlRule.SetAttribute("IsUnLock", this.IsUnLock ? "1" : "0");
 
         xmlRule.SetAttribute("RuleRemark", this.RuleRemark);
-        xmlRule.AppendChild(this.m_oFillManner.axe(xmlDoc));
+        xmlRule.AppendChild(this.m_oFillManner.SaveManner(xmlDoc));
 
         return xmlRule;
     }

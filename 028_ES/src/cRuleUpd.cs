@@ -44,7 +44,7 @@ public class cRuleUpd : cRuleBase
 		}
 
 		base._ReplaceNameInContent(replaceDtName, replaceFldNames);
-		SetManner._ReplaceNameInContent(replaceDtName, replaceFldNames);
+		SetManner.updateExpr(replaceDtName, replaceFldNames);
 		ChangDtNameWithNewOne_(ref DtNameDest, replaceDtName);
 
         // The description embeds the table name, so it is rebuilt after renaming.
@@ -159,7 +159,7 @@ public class cRuleUpd : cRuleBase
 			if (!string.IsNullOrEmpty(ExecCond))
 			{
 				XmlNode condNode = specsNode.AppendChild(this.m_xmllUtil.CreateElement("cond"));
-				condNode.InnerXml = this.aqi(st, replaceDtName, replaceFldNames);
+				condNode.InnerXml = this.GetExecCondSpec_(st, replaceDtName, replaceFldNames);
 			}
 
 			return specsNode.OuterXml;
@@ -413,7 +413,7 @@ public class cRuleUpd : cRuleBase
 		}
 
 		XmlElement strValExprOld = this.m_xmllUtil.CreateElement("root");
-		aph(setM.ExprNode, "select", ref strValExprOld);
+		Add2AllExpr_(setM.ExprNode, "select", ref strValExprOld);
 		bool bReadDBVal = false;
 		List<string> arrSqlGroupBy = new List<string> ();
 		getSql_getGroupBy(ref bReadDBVal, ref arrSqlGroupBy, strValExprOld, bHasCaseVarCol, _AddSquareBrackets(this.DtNameDest));
@@ -458,7 +458,7 @@ public class cRuleUpd : cRuleBase
 		foreach (CESType_URuleFill setM in this.SetManner)
 		{
 			übKnownVar = false;
-			this._ParseExpression(ref m_oAllExpr, setM.Expr, setM.BaseType, ref oneVal, ref übKnownVar, ref strValExpr, "");
+			this._ParseExpression(ref m_oAllExpr, setM.Expr, (ClESRule.ESRuleDataType)setM.BaseType, ref oneVal, ref übKnownVar, ref strValExpr, "");
 
 			setM.FinalSql = oneVal;
 			setM.IsRefAgg = übKnownVar;
@@ -470,7 +470,7 @@ public class cRuleUpd : cRuleBase
 			strValExpr_repaired.AppendChild(strValExpr);
 			setM.ExprNode = strValExpr_repaired;
 
-			aph(strValExpr_repaired, "select");
+			Add2AllExpr_(strValExpr_repaired, "select");
 		}
 	}
 
@@ -575,7 +575,7 @@ public class cRuleUpd : cRuleBase
         oNode.SetAttribute("ReSave", this.ReSave ? "1" : "0");
 
 		// Field settings are saved as a child node of the rule.
-		oNode.AppendChild(this.SetManner.getXmlBySelf(doc));
+		oNode.AppendChild(this.SetManner.SaveAsConfigNode(doc));
 
 		return oNode;
 	}

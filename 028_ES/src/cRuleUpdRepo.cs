@@ -468,7 +468,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
 
         XmlElement xcs = (XmlElement)xn.SelectSingleNode("Manners");
 
-        rule.SetManner.ank(xcs, destTable.Fields);
+        rule.SetManner.LoadFromConfigNode(xcs, destTable.Fields);
 
 
         rule.MakeDesc();

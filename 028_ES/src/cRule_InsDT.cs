@@ -135,7 +135,7 @@ public class cRuleInsDT : cRuleBase
             if (!string.IsNullOrEmpty(ExecCond))
             {
                 XmlNode xCond = xSpecs.AppendChild(m_xmllUtil.CreateElement("cond"));
-                xCond.InnerXml = _getCond(st, replaceDtName, replaceFldNames);
+                xCond.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
             return xSpecs.OuterXml;
         }
@@ -265,13 +265,13 @@ public class cRuleInsDT : cRuleBase
         foreach (CESType_URuleFill it in SetManner)
         {
             // 获取单个字段设定sql
-            _ParseExpression(ref m_oAllExpr, it.Expr, it.BaseType, ref sqlSpec, ref bHasGrp, ref xspc);
+            _ParseExpression(ref m_oAllExpr, it.Expr, (ClESRule.ESRuleDataType)it.BaseType, ref sqlSpec, ref bHasGrp, ref xspc);
             xFld = m_xmllUtil.CreateElement("fld");
             xFld.SetAttribute("finalSql", sqlSpec);
             // 填充expSpec
             xFld.AppendChild(xspc);
             // 获取expfunc和参数
-            _SO_procExpr(xFld, "select");
+            Add2AllExpr_(xFld, "select");
             // 添加到哈希
             hash.Add(dtDest.Fields.Item(it.FldName).RealName, sqlSpec);
         }

@@ -62,8 +62,8 @@ namespace ESTypeDesign
             {
                 // JoinCond is XML whose child elements carry left and right expressions. Both are
                 // renamed, and each attribute is rewritten only when it changed.
-                this.m_xdSource.LoadXml(this.JoinCond);
-                XmlElement root = this.m_xdSource.DocumentElement;
+                this.m_xmllUtil.LoadXml(this.JoinCond);
+                XmlElement root = this.m_xmllUtil.DocumentElement;
                 string left = "";
                 string right = "";
                 string expStr = "";
@@ -111,13 +111,13 @@ namespace ESTypeDesign
                 //
                 // 检查规则中是否包含时间变量
                 //
-                m_bTimeRelated = f_HasTimeDtVar(m_oAllExpr);
+                m_bTimeRelated = m_oUseSysVarNow(m_oAllExpr);
 
                 //
                 // 生成规则的Spec 
                 //
                 XmlElement oSpec = null;
-                oSpec = this.m_xdSource.CreateElement("spec");
+                oSpec = this.m_xmllUtil.CreateElement("spec");
                 oSpec.SetAttribute("usedb", "1");
                 oSpec.SetAttribute("sql", strSql);
 

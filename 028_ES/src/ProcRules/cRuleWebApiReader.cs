@@ -57,7 +57,7 @@ namespace ProcRules
                 string aby = "T" + FillManner.RttIdDest.ToString();
                 if (FillManner.DestTabStyle == CESEnum_TabStyle.cross)
                 {
-                    aby += "_" + FillManner.GetDestColId().ToString();
+                    aby += "_" + FillManner.GetFirstHeadMarkIndex().ToString();
                 }
                 return aby;
             }
@@ -121,8 +121,8 @@ namespace ProcRules
             }
             base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-            FillManner.ReplaceNames(replaceDtName, replaceFldNames);
-            FillMannerReq.ReplaceNames(replaceDtName, replaceFldNames);
+            FillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
+            FillMannerReq.m_replaceName(replaceDtName, replaceFldNames);
 
             if (!string.IsNullOrEmpty(ExecCondition))
             {
@@ -436,7 +436,7 @@ namespace ProcRules
             oRtt.AppendChild(oFld);
             if (FillManner.DestTabStyle == CESEnum_TabStyle.cross)
             {
-                if (FillManner.GetDestColId() == 0)
+                if (FillManner.GetFirstHeadMarkIndex() == 0)
                 {
                     oFld = m_xmllUtil.CreateElement("f");
                     oFld.SetAttribute("id", "0");
@@ -539,7 +539,7 @@ namespace ProcRules
 
             // The cn column is needed only when the destination is cross style and has no fixed
             // column id.
-            bool isCross = FillManner.DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetDestColId() == 0;
+            bool isCross = FillManner.DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetFirstHeadMarkIndex() == 0;
 
             string sRN = tableAlias + ".rn";
             oKeys0.Add("rn", sRN);         // 目标行号
@@ -569,11 +569,11 @@ namespace ProcRules
                     // With UseIsNull set, the destination column is wrapped so that null values
                     // still compare.
                     if (UseIsNull) _AddIsNull(oItem.BaseType, DBMSType2, ref scritL);
-                    scritE = oItem.ExprSql + "=" + scritL;
+                    scritE = oItem.ExprInSql + "=" + scritL;
                     // A unique match compares after grouping, so it goes into HAVING with its
                     // destination column in GROUP BY. A non-unique match filters rows in WHERE.
                     // Duplicate clauses are skipped.
-                    if (oItem.IsUnique)
+                    if (oItem.Locked)
                     {
                         if (!oColHavings.Contains(scritE)) oColHavings.Add(scritE);
                         if (!oColGroupBys.Contains(scritL)) oColGroupBys.Add(scritL);
@@ -623,19 +623,19 @@ namespace ProcRules
 
             foreach (ESRuleQry_FillItem oItem in FillManner)
             {
-                fieldType = oItem.Op != Enum_RuleFillOp.esFillOpSetFormula ? oItem.BaseType : CESEnum_BaseType.esBaseTypeString;
+                fieldType = (ClESRule.ESRuleDataType)(oItem.Op != Enum_RuleFillOp.esFillOpSetFormula ? oItem.BaseType : CESEnum_BaseType.esBaseTypeString);
                 if (!m_oExp.Verify(fieldType, oItem.Expr, ref scritSucc)) throw new ESUserInputException(m_oExp.ErrDescription);
                 if (!m_oExp.GetSpec(scritSucc, (int)DbType, ref expr, ref sBaseType, ref aspecs, false)) throw new ESUserInputException(m_oExp.ErrDescription);
 
                 // ExprSql stores the SQL text produced by GetSpec. _downOnlyFix later compares it
                 // against the destination field, so this step has to run before the match clauses
                 // are built.
-                oItem.ExprSql = sBaseType;
+                oItem.ExprInSql = sBaseType;
                 string sExpEscaped = _getOneKeyWithQuotaProc(oItem);
 
                 // In a cross destination with no fixed column, match fields are left out of the
                 // select list. The join on rn/cn added by _downOnlyFix stands in for them.
-                if (FillManner.DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetDestColId() != 0 || oItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
+                if (FillManner.DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetFirstHeadMarkIndex() != 0 || oItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
                 {
                     oKeys0.Add(sExpEscaped, sBaseType);
                 }
@@ -666,7 +666,7 @@ namespace ProcRules
             {
                 if (!string.IsNullOrEmpty(FillManner.DropdownOrdBy))
                 {
-                    fieldType = _getFldBaseType(FillManner.DropdownOrdBy);
+                    fieldType = (ClESRule.ESRuleDataType)(_getFldBaseType(FillManner.DropdownOrdBy));
                     if (!m_oExp.Verify(fieldType, FillManner.DropdownOrdBy, ref scritSucc)) throw new ESUserInputException(m_oExp.ErrDescription);
                     if (!m_oExp.GetSpec(scritSucc, (int)DbType, ref expr, ref sBaseType, ref aspecs, false)) throw new ESUserInputException(m_oExp.ErrDescription);
 
@@ -821,7 +821,7 @@ namespace ProcRules
                 // Request keys are "F" plus the target API field id. A repeated field id would
                 // make Add throw.
                 sApiKey = "F" + oItem.WebApiApiFIdDest.ToString();
-                _ParseExpression(ref m_oAllExpr, oItem.Expr, oItem.BaseType, ref sBaseType, ref bIsNullSQL, ref oExp_1, "");
+                _ParseExpression(ref m_oAllExpr, oItem.Expr, (ClESRule.ESRuleDataType)oItem.BaseType, ref sBaseType, ref bIsNullSQL, ref oExp_1, "");
                 oFld = m_xmllUtil.CreateElement("fld");
                 oFld.SetAttribute("baseType", ((int)oItem.BaseType).ToString());
                 oFld.SetAttribute("expr", oItem.Expr);
@@ -944,8 +944,8 @@ namespace ProcRules
 
             r.SetAttribute("WebApiNameDest", WebApiNameDest);
 
-            r.AppendChild(FillManner.GetSpec_Save(anu));
-            r.AppendChild(FillMannerReq.GetSpec_Save(anu));
+            r.AppendChild(FillManner.SaveManner(anu));
+            r.AppendChild(FillMannerReq.m_SaveXml(anu));
             return r;
         }
     }

@@ -80,7 +80,7 @@ namespace com.alvorio.elasticsearch.core
                 if (!string.IsNullOrEmpty(ExecCond))
                 {
                     System.Xml.XmlNode eRule = eSpecs.AppendChild(_x.CreateElement("cond"));
-                    eRule.InnerXml = getCondSpec_(connState, replaceDtName, replaceFldNames);
+                    eRule.InnerXml = GetExecCondSpec_(connState, replaceDtName, replaceFldNames);
                 }
 
                 return eSpecs.OuterXml;
