@@ -357,7 +357,7 @@ public class cRuleBaseRepo : BOSet
         MainTable.SetFldValue("CreUName", x.CreUName);
 
         // The update time is refreshed on every save, whatever value the object holds.
-        MainTable.SetFldValueCurrentTime("UpdTime");
+        MainTable.SetFldValueCurrentTime("UpdTime", 0);
         MainTable.SetFldValue("UpdUId", x.UpdUid);
         MainTable.SetFldValue("UpdUName", x.UpdUName);
         MainTable.SetFldValue("Ver", x.Ver);

@@ -588,10 +588,10 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 MainTable.AddValue2Filter("RuleId", ids[i0]);
             }
             // Only these four rule types are recompiled.
-            MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleProgSpec, "in");
-            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleMapping);
-            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleInsert);
-            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleRefImport);
+            MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleSms, "in");
+            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleMail);
+            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleMessage);
+            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleUser);
 
             if (!GetList(true, false, "", false))
             {

@@ -341,7 +341,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             {
                 MainTable.AddValue2Filter("RuleId", arr[i]);
             }
-            MainTable.SetFilter("RuleType",(int)Enum_RuleType.ExcelRuleInsDetail);
+            MainTable.SetFilter("RuleType",(int)Enum_RuleType.eRuleInsDetail);
 
             if (!GetList(true, false))
                 return false;

@@ -211,8 +211,8 @@ public class cRuleQry : cRuleBase
         // JoinCond
         if (!string.IsNullOrEmpty(this.JoinCond))
         {
-            this.xmlDoc.LoadXml(this.JoinCond);
-            XmlElement xmlJoinCond = this.xmlDoc.DocumentElement;
+            this.m_xmllUtil.LoadXml(this.JoinCond);
+            XmlElement xmlJoinCond = this.m_xmllUtil.DocumentElement;
             string szExecExpr = "";
             string szRet = "";
             foreach (XmlElement xmlJoin in xmlJoinCond.ChildNodes)
@@ -237,8 +237,8 @@ public class cRuleQry : cRuleBase
         // SortFlds
         if (!string.IsNullOrEmpty(this.SortFlds))
         {
-            this.xmlDoc.LoadXml(this.SortFlds);
-            XmlElement xmlSort = this.xmlDoc.DocumentElement;
+            this.m_xmllUtil.LoadXml(this.SortFlds);
+            XmlElement xmlSort = this.m_xmllUtil.DocumentElement;
             string szExecExpr = "";
             string szRet = "";
             foreach (XmlElement xmlNode in xmlSort.ChildNodes)
@@ -917,7 +917,7 @@ public class cRuleQry : cRuleBase
             }
             // Per-item sort order only counts when no dropdown order is set. Otherwise the
             // dropdown order below is the only sort.
-            if (string.IsNullOrEmpty(m_oFillManner.DropdownOrdBy) && oFillItem.Ord != CESEnum_OrdType.eOrderNone)
+            if (string.IsNullOrEmpty(m_oFillManner.DropdownOrdBy) && oFillItem.Ord != CESEnum_OrdType.eOrderByNone)
             {
                 listIn_ReOrder.Add(szFinalAlias + (oFillItem.Ord == CESEnum_OrdType.eOrderByDesc ? " desc " : ""));
             }
@@ -1030,7 +1030,7 @@ public class cRuleQry : cRuleBase
         m_oExp.FormDataIn = 0;
         string szAllCond = _CombineFilterAndJoin(this.FilterCond, this.JoinCond);
         string szExpSpec = "";
-        if (!m_oExp.Verify(CESEnum_BaseType.esBaseTypeBoolean, szAllCond, ref szExpSpec))
+        if (!m_oExp.Verify(ESRuleDataType.kDataTypeLogic, szAllCond, ref szExpSpec))
         {
             throw new ESUserInputException(m_oExp.ErrDescription);
         }
@@ -1203,7 +1203,7 @@ public class cRuleQry : cRuleBase
             szDtOut = szDtOut + this.GetErrMsg(0x8B1B);
         }
         // Continuation lines are indented with cstSpace.
-        string szReturn2 = this.cstSpace;
+        string szReturn2 = cstSpace;
         string szReturn = System.Environment.NewLine;
         if (!string.IsNullOrEmpty(szJoinCond))
         {
@@ -1358,7 +1358,7 @@ public class cRuleQry : cRuleBase
         for (int i = 0; i < m_oFillManner.Count; i++)
         {
             oFillItem = m_oFillManner[i];
-            if (oFillItem.Ord != CESEnum_OrdType.eOrderNone)
+            if (oFillItem.Ord != CESEnum_OrdType.eOrderByNone)
             {
                 if (!string.IsNullOrEmpty(szOrder))
                 {

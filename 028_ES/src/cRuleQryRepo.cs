@@ -1023,12 +1023,12 @@ public class cRuleQryRepo:BOSet
         filter.ContainDisabled = containDisabled;
        // Query, insert-row and action rules are included, and CAD-reader rules only when asked
        // for.
-       string ruleTps= ((int)Enum_RuleType.eRuleInsertRow).ToString();
+       string ruleTps= ((int)Enum_RuleType.eRuleQrySimple).ToString();
        ruleTps += "," + ((int)Enum_RuleType.eRuleQry).ToString();
-       ruleTps += "," + ((int)Enum_RuleType.eRuleAction).ToString();
+       ruleTps += "," + ((int)Enum_RuleType.eRuleQrySimple).ToString();
        if (includeCadReader)
        {
-           ruleTps += "," + ((int)Enum_RuleType.eRuleCadReader).ToString();
+           ruleTps += "," + ((int)Enum_RuleType.eRuleCaxQry).ToString();
        }
 
         filter.RuleType = ruleTps;
@@ -1060,7 +1060,7 @@ public class cRuleQryRepo:BOSet
                 base.MainTable.AddValue2Filter("RuleId", values[i]);
             }
             // Only action and query rules are refreshed. Other ids in the list are ignored.
-            base.MainTable.SetFilterIn("RuleType", string.Join(",", ((int)Enum_RuleType.eRuleAction).ToString(), ((int)Enum_RuleType.eRuleQry).ToString()),true);
+            base.MainTable.SetFilterIn("RuleType", string.Join(",", ((int)Enum_RuleType.eRuleQrySimple).ToString(), ((int)Enum_RuleType.eRuleQry).ToString()),true);
 
             if (!base.GetList(true, false))
             {

@@ -502,7 +502,7 @@ public class cRuleUpd : cRuleBase
 	/// </summary>
 	public void MakeDesc()
 	{
-		string strSpace = this.cstSpace;
+		string strSpace = cstSpace;
 		string strCRLF = System.Environment.NewLine;
 
 		string pre = this._makeDesc_uruleTrigger();

@@ -20,7 +20,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
 
         AddFldInSub("ES_RuleUpd", "RuleId",  ESDataTypes.text, "", "", 20, true);
         AddFldInSub("ES_RuleUpd", "DtIdDest",  ESDataTypes.autoInt);
-        AddFldInSub("ES_RuleUpd", "DtName", ESDataTypes.text, isRela:true);
+        AddFldInSub("ES_RuleUpd", "DtName", ESDataTypes.text, isReadonly: true);
         AddFldInSub("ES_RuleUpd", "UpdTime", ESDataTypes.dateTime);
 
         // Deleting a rule cascades to its ES_RuleUpd row. The update action is none.
@@ -35,8 +35,8 @@ public class cRuleUpdRepo : cRuleBaseRepo{
         AddFldInSub("ES_URuleFill", "Expr", ESDataTypes.text, "", "", 3000);
         AddFldInSub("ES_URuleFill", "IsUnique", ESDataTypes.autoInt);
         AddFldInSub("ES_URuleFill", "Ord", ESDataTypes.autoInt);
-        AddFldInSub("ES_URuleFill", "FldName", ESDataTypes.text, isRela: true);
-        AddFldInSub("ES_URuleFill", "BaseType", ESDataTypes.autoInt, isRela: true);
+        AddFldInSub("ES_URuleFill", "FldName", ESDataTypes.text, isReadonly: true);
+        AddFldInSub("ES_URuleFill", "BaseType", ESDataTypes.autoInt, isReadonly: true);
         AddFldInSub("ES_URuleFill", "UpdTime", ESDataTypes.dateTime);
 
         // Deleting a rule also removes all of its fill rows.
@@ -120,7 +120,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
         BOTable rtbl = SubTable("ES_RuleUpd");
 
         rtbl.SetFldValue("RuleId", rule.RuleId, rule.OldId, irow);
-        rtbl.SetFldValue("DtIdDest", rule.DtIdDest, irow, forceSet: true);
+        rtbl.SetFldValue("DtIdDest", rule.DtIdDest, irow, getOldV: false);
 
         
 
@@ -133,10 +133,10 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             // read back as isRela fields.
             rtbl = SubTable("ES_URuleFill");
             rtbl.SetFldValue("RuleId", rule.RuleId, rule.OldId, i);
-            rtbl.SetFldValue("FldIdDest", su.FldIdDest, i, forceSet: true);
-            rtbl.SetFldValue("Expr", su.Expr, i, forceSet: true);
-            rtbl.SetFldValue("IsUnique", su.IsUnique?1:0, i, forceSet: true);
-            rtbl.SetFldValue("Ord", (int)su.Ord , i, forceSet: true);
+            rtbl.SetFldValue("FldIdDest", su.FldIdDest, i, getOldV: false);
+            rtbl.SetFldValue("Expr", su.Expr, i, getOldV: false);
+            rtbl.SetFldValue("IsUnique", su.IsUnique?1:0, i, getOldV: false);
+            rtbl.SetFldValue("Ord", (int)su.Ord , i, getOldV: false);
 
         }
     }
@@ -153,7 +153,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             cRuleBase ruleBase = (cRuleBase)x;
             this.PrepareSave_(ref ruleBase);
 
-            aqw(x, x.SetManner);//增数据增改设置的名称
+            _CheckUpdRtDataEncrypt(x, x.SetManner);//增数据增改设置的名称
 
             //摘要内容：反映增、改设置
             x.RuleSpec = x.GetSpecXml(this.m_oConnState);
@@ -166,7 +166,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             SetBO(x);
                                     
             BeginTrans(ref startRT);
-            if (!Add(forceSave: false))
+            if (!Add(commit: false))
             {
                 return false;
             }
@@ -267,7 +267,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             cRuleBase ruleBase = (cRuleBase)x;
             this.PrepareSave_(ref ruleBase);
 
-            aqw(x, x.SetManner);//增数据增改设置的名称
+            _CheckUpdRtDataEncrypt(x, x.SetManner);//增数据增改设置的名称
 
             //摘要内容：反映增、改设置
             x.RuleSpec = x.GetSpecXml(this.m_oConnState, replaceDtName, replaceFldNames);

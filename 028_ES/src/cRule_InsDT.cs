@@ -65,7 +65,7 @@ public class cRuleInsDT : cRuleBase
 
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-        m_setManner._ReplaceNameInContent(replaceDtName, replaceFldNames);
+        m_setManner.updateExpr(replaceDtName, replaceFldNames);
         ChangDtNameWithNewOne_(ref Dts, replaceDtName);
         ChangDtNameWithNewOne_(ref DtNameDest, replaceDtName);
         MakeDesc();
@@ -502,7 +502,7 @@ public class cRuleInsDT : cRuleBase
         xRule.SetAttribute("UpdWhenExists", UpdWhenExists ? "1" : "0");
         xRule.SetAttribute("ExecCond", ExecCond);
         //
-        xRule.AppendChild(m_setManner._SO(doc));
+        xRule.AppendChild(m_setManner.SaveAsConfigNode(doc));
 
         return xRule;
     }

@@ -14,11 +14,6 @@ namespace ClESRule
 
         #region Verify: formula -> node tree
 
-        public bool Verify(CESEnum_BaseType dataType, string expr, ref string parsedXml)
-        {
-            return Verify((ESRuleDataType)(int)dataType, expr, ref parsedXml);
-        }
-
         /// <summary>
         /// Parses expr and checks that its result fits dataType. On success parsedXml holds the
         /// node tree (root "tag" element); on failure ErrNumber/ErrDescription tell why.

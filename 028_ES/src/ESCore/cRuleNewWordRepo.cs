@@ -391,7 +391,7 @@ namespace ESCore
                     MainTable.AddValue2Filter("RuleId", ids[i]);
                 }
                 // Only new-word rules are refreshed, even if other ids are listed.
-                MainTable.SetFilter("RuleType", (int)Enum_RuleType.NewWord, "=");
+                MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleNewWord, "=");
                 // 读取，读出的第一条记录即缺省为当前有效记录
                 bool ifget = GetList(true, false, "", false);
                 if (!ifget)

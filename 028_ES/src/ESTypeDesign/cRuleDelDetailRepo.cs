@@ -291,7 +291,7 @@ namespace ESTypeDesign
                     this.MainTable.AddValue2Filter(ESCst.cst_FldName_RuleId, rs[i]);
 
                 // Ids of rules of other types are left out.
-                this.MainTable.SetFilter(ESCst.cst_FldName_RuleType, (int)Enum_RuleType.DelDetail);
+                this.MainTable.SetFilter(ESCst.cst_FldName_RuleType, (int)Enum_RuleType.eRuleDelDetail);
                 if (!this.GetList(true, false, "", false, "", "", false))
                     return false;
 

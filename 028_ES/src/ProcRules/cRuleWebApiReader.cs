@@ -656,7 +656,7 @@ namespace ProcRules
                 }
                 // Per-item ordering applies only when no dropdown ordering is set. A dropdown
                 // order replaces the item orders completely.
-                if (string.IsNullOrEmpty(FillManner.DropdownOrdBy) && oItem.Ord != CESEnum_OrdType.cstNon)
+                if (string.IsNullOrEmpty(FillManner.DropdownOrdBy) && oItem.Ord != CESEnum_OrdType.eOrderByNone)
                 {
                     oColOrderBys.Add(sExpEscaped + (oItem.Ord == CESEnum_OrdType.eOrderByDesc ? " desc " : ""));
                 }

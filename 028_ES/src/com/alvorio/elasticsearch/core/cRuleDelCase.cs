@@ -43,7 +43,7 @@ namespace com.alvorio.elasticsearch.core
             {
                 _PreCompile(connState, replaceDtName, replaceFldNames); //先进行表达式的名称替换，再先表达式
 
-                System.Xml.XmlElement eSpecs = _x.CreateElement("specs");
+                System.Xml.XmlElement eSpecs = m_xmllUtil.CreateElement("specs");
                 string sql = "";
                 string sqlForPic = "";
                 string sqlForLink = "";
@@ -51,7 +51,7 @@ namespace com.alvorio.elasticsearch.core
                 System.Xml.XmlElement eSpec = null;
 
                 //usedb=0
-                eSpec = _x.CreateElement("spec");
+                eSpec = m_xmllUtil.CreateElement("spec");
                 eSpecs.AppendChild(eSpec);
                 eSpec.SetAttribute("usedb", "0");
                 this.GetSql_(ref sql, ref baksql,false);
@@ -63,7 +63,7 @@ namespace com.alvorio.elasticsearch.core
                 this.getSpec_(ref eSpec, false);
 
                 ////usedb=1
-                eSpec = _x.CreateElement("spec");
+                eSpec = m_xmllUtil.CreateElement("spec");
                 eSpecs.AppendChild(eSpec);
                 eSpec.SetAttribute("usedb", "1");
                 // sql and baksql are reused here; GetSql_ always assigns both before they are
@@ -79,7 +79,7 @@ namespace com.alvorio.elasticsearch.core
                 ////处理关联规则 cond
                 if (!string.IsNullOrEmpty(ExecCond))
                 {
-                    System.Xml.XmlNode eRule = eSpecs.AppendChild(_x.CreateElement("cond"));
+                    System.Xml.XmlNode eRule = eSpecs.AppendChild(m_xmllUtil.CreateElement("cond"));
                     eRule.InnerXml = GetExecCondSpec_(connState, replaceDtName, replaceFldNames);
                 }
 
@@ -196,7 +196,7 @@ namespace com.alvorio.elasticsearch.core
 
             string sExecCond = _makeDesc_ExecCond(ExecCond, ref sdesc);            
 
-            System.Xml.XmlElement xmlDesc = _x.CreateElement("desc");
+            System.Xml.XmlElement xmlDesc = m_xmllUtil.CreateElement("desc");
             xmlDesc.SetAttribute("txt", sdesc);
             _makeDesc_newRGBNode(ref xmlDesc, sRtName_Dest, 255, 0, 0);//红色  目标记录对象名称
             if (!string.IsNullOrEmpty(swhere))

@@ -972,7 +972,7 @@ namespace me.es.server.RuleReader2
                     MainTable.AddValue2Filter("RuleId", rs[i]);
 
                 //然后是设置其他条件
-                MainTable.SetFilter("RuleType", (int)Enum_RuleType.WebApiReader);
+                MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleWebApiReader);
                 // Only WebApiReader rules are loaded, so ids of other rule types are skipped
                 // without error.
                 if (!GetList(true))
