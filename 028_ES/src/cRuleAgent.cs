@@ -538,7 +538,7 @@ public class cRuleAgent:BaseDBOperator
             {
                 useTrans = int.Parse(t.GetAttribute("useTrans"));
             }
-            if (!rtp.csp(useDba, tabId, fldIds, m_tCaseInfo.KK, hasEmptyId, headMark, distinctFromSelf, m_sLocalDbKey, hasCn,
+            if (!rtp.CreateTempTable(useDba, tabId, fldIds, m_tCaseInfo.KK, hasEmptyId, headMark, distinctFromSelf, m_sLocalDbKey, hasCn,
                 ruleType == Enum_RuleType.eRuleNewCase || ruleType == Enum_RuleType.eRuleNewWord, useTrans, fromRules))
             {
                 throw new ESUserInputException(rtp.ErrDescription);
@@ -1148,7 +1148,7 @@ public class cRuleAgent:BaseDBOperator
 
             using (rs)
             {
-                m_tCaseInfo.ProcParams = proc.awp(rs);
+                m_tCaseInfo.ProcParams = proc._getProcedureParamValues(rs);
             }
         }
         return true;
@@ -1691,7 +1691,7 @@ public class cRuleAgent:BaseDBOperator
         ESRuleQry_FillSet fillSet = m_oRuleQry.FillManner;
         if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry && m_oRuleQry.FillManner.Count == 0)
         {
-            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.avg();
+            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.GetFillItems();
         }
 
         for (int i = 0; i < rs.fieldCount; i++)
@@ -1794,7 +1794,7 @@ public class cRuleAgent:BaseDBOperator
         ESRuleQry_FillSet fillSet = m_oRuleQry.FillManner;
         if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry && m_oRuleQry.FillManner.Count == 0)
         {
-            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.avg();
+            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.GetFillItems();
         }
 
         if (!fillSet.ContainsKey(fldName))
@@ -2431,7 +2431,7 @@ public class cRuleAgent:BaseDBOperator
         ESRuleQry_FillSet tbFillSet = m_oRuleQry.FillManner;
         if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry && m_oRuleQry.FillManner.Count == 0)
         {
-            tbFillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.avg();
+            tbFillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.GetFillItems();
         }
         foreach (ESRuleQry_FillItem iFillSet in tbFillSet)
         {
@@ -3082,7 +3082,7 @@ public class cRuleAgent:BaseDBOperator
             {
                 ESRtTableRepo tabRepo = new ESRtTableRepo();
                 tabRepo.Connect(dba);
-                ESRtTable eLRt = tabRepo.csv(rule.RtIdDest, rule.DtNameDest);
+                ESRtTable eLRt = tabRepo.GetBO_onRtIdRttName(rule.RtIdDest, rule.DtNameDest);
                 if (eLRt== null)
                 {
                     ThrowError(tabRepo.ErrInfo);
@@ -3090,7 +3090,7 @@ public class cRuleAgent:BaseDBOperator
 
                 ESRtFieldRepo fldRepo = new ESRtFieldRepo();
                 fldRepo.Connect(dba);
-                fldRepo.cpg(rule.DtNameDest, eLRt.Fields, Enum_DataEncrypt_TriggerType.ByUpdRule);
+                fldRepo.EncryptFields(rule.DtNameDest, eLRt.Fields, Enum_DataEncrypt_TriggerType.ByUpdRule);
                 if (!dba.CommitTrans())
                 {
                     dba.RollbackTrans();
@@ -3245,7 +3245,7 @@ public class cRuleAgent:BaseDBOperator
                 ESRtTableRepo eLrtRepo = new ESRtTableRepo();
                 foreach (int ti in rtfsToShow.Keys)
                 {
-                    eLrtRepo.ctt(m_tCaseInfo.RtTables.ItemById(ti), rtfsToShow[ti], m_tCaseInfo.KK, ref vLst3, true, m_oLocalDba);
+                    eLrtRepo.GetExcelScriptData_(m_tCaseInfo.RtTables.ItemById(ti), rtfsToShow[ti], m_tCaseInfo.KK, ref vLst3, true, m_oLocalDba);
                 }
             }
             else

@@ -1845,7 +1845,7 @@ public class cRuleBaseRepo : BOSet
         }
         else if (rule.RuleType == Enum_RuleType.eRuleUpd)
         {
-            tableIds = dtRepo.GetRtIdsByDtId(rule.DtIdDest);
+            tableIds = dtRepo.MapNames(rule.DtIdDest);
         }
         else
         {

@@ -630,7 +630,7 @@ public class cRuleCadWriter : cRuleBase
         string key = "";
         string strSqlHav = "";
 
-        if (!m_oExp.Verify(baseType, exp, ref strXml))
+        if (!m_oExp.Verify((ClESRule.ESRuleDataType)baseType, exp, ref strXml))
         {
             throw new ESUserInputException(m_oExp.ErrDescription);
         }

@@ -354,7 +354,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
         oTmpRepo.Connect(m_oDba);
         // The destination record type is resolved by name in this database, so the import does not
         // depend on ids from the source.
-        rClsU.RtIdDest = oTmpRepo.getRtId(rClsU.RtNameDest);
+        rClsU.RtIdDest = oTmpRepo.GetRtIdByName(rClsU.RtNameDest);
 
         rClsU.MakeDesc();
 

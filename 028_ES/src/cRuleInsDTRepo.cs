@@ -357,7 +357,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 {
                     // Names are appended as "DtName.Name" comma lists, e.g. ids of fields Qty and
                     // Price in table Order give "Order.Qty,Order.Price".
-                    flds = rtfRepo.coo(u.AttRtfIds);
+                    flds = rtfRepo.GetFields(u.AttRtfIds);
 
                     foreach (var item in flds)
                     {
@@ -370,7 +370,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 if (!string.IsNullOrEmpty(u.AttShowRtfIds))
                 {
                     //get AttShowRtfNames via AttShowRtfIds
-                    flds = rtfRepo.coo(u.AttShowRtfIds);
+                    flds = rtfRepo.GetFields(u.AttShowRtfIds);
 
                     foreach (var item in flds)
                     {
@@ -411,7 +411,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             if (!containDisabled)
             {
                 //filter out rules with false status
-                MainTable.SetFilter("Op", ((int)cCERuleBase.Enum_Op.disable).ToString(), "not like");
+                MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
 
             }
 
@@ -457,7 +457,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             if (!filter.ContainDisabled)
             {
                 // Here the disable check runs after loading, on the Op list of each rule.
-                if (Pubfunc.f_itemExists(((int)cCERuleBase.Enum_Op.disable).ToString(), rl.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), rl.Op))
                 {
                     continue;
                 }
@@ -703,8 +703,8 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         ESRtFieldRepo ESRF = new ESRtFieldRepo();
         ESRF.Connect(m_oDba);
         // Attachment names are turned back into field ids of this RtId.
-        ESRF.cpd(x.RtId, x.AttNames, ref x.AttRtfIds);
-        ESRF.cpd(x.RtId, x.AttShowRtfNames, ref x.AttShowRtfIds);
+        ESRF.GetRtfIdsByFullNames(x.RtId, x.AttNames, ref x.AttRtfIds);
+        ESRF.GetRtfIdsByFullNames(x.RtId, x.AttShowRtfNames, ref x.AttShowRtfIds);
 
         XmlElement mannerNode = (XmlElement)ruleNode.SelectSingleNode("Manners");
         // Fill entries are parsed against the destination table's fields.

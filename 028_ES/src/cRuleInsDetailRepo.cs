@@ -478,7 +478,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 		temRepo.Connect(m_oDba);
         // The destination template and table are resolved by name in this database, so ids are
         // never taken from the XML.
-        bo.RtIdDest = temRepo.GetIdByName(bo.RtNameDest);
+        bo.RtIdDest = temRepo.GetRtIdByName(bo.RtNameDest);
 
         bo.DtNameDest = Pubfunc.getNodeAttr(rule, "DtNameDest","");
         ESDBTableRepo tblRepo = new ESDBTableRepo();

@@ -714,7 +714,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         tpro.Connect(this.m_oDba);
 
         // The destination is resolved by RtNameDest in this database, not carried over as an id.
-        x.RtIdDest = tpro.GetIdByName(x.RtNameDest);
+        x.RtIdDest = tpro.GetRtIdByName(x.RtNameDest);
         x.FillerType = Pubfunc.getNodeAttr(ele, "FillerType", 0);
         x.IfQuickOpen = Pubfunc.getNodeAttr(ele, "IfQuickOpen", 0) != 0;
         x.AutoCommit = Pubfunc.getNodeAttr(ele, "AutoCommit", 0) != 0;
@@ -731,7 +731,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         // already on the object is kept.
         if (!String.IsNullOrEmpty(x.m_rtfName))
         {
-            rtfId = fldr.GetRtfIdByFieldName(
+            rtfId = fldr.GetRtfId(
                 Pubfunc.getNodeAttr(ele, "DTName", ""),
                 x.m_rtfName, rtId);
             x.FillerRtfId = rtfId;
@@ -748,7 +748,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         foreach (XmlElement mannerEle in fillerele.ChildNodes)
         {
             fldName = Pubfunc.getNodeAttr(mannerEle, "FldName", "");
-            rtfId = fldr.GetRtfIdByFieldName(
+            rtfId = fldr.GetRtfId(
                 Pubfunc.getNodeAttr(mannerEle, "DTName", ""), fldName,
                 x.RtIdDest);
 

@@ -106,7 +106,7 @@ public class cRuleProcedure : cRuleBase {
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
         FillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
-        ParamSet._ReplaceNameInContent(replaceDtName, replaceFldNames);
+        ParamSet.ModifyInputExprForParaRef(replaceDtName, replaceFldNames);
 
         if (!string.IsNullOrEmpty(StartCondText)) {
             StartCondText = m_oExp.ChangeExpWithNewDtDfNames(replaceDtName, replaceFldNames, StartCondText);
@@ -484,7 +484,7 @@ public class cRuleProcedure : cRuleBase {
             if (string.IsNullOrEmpty(param.InputExpr)) {
                 continue;
             }
-            exp_DataType = DBHelper.DataType2BaseType(param.DbDataType);
+            exp_DataType = (ESRuleDataType)DBHelper.DataType2BaseType(param.DataTypeEn);
             if (!m_oExp.Verify(exp_DataType, param.InputExpr, ref cleanExp)) {
                 throw new ESUserInputException(m_oExp.ErrDescription);
             }
@@ -504,9 +504,9 @@ public class cRuleProcedure : cRuleBase {
 
             //sql 短变量范围
             SqlType = "select";
-            _getRangeForSqlVar(specFldNode, SqlType);
-            if (!ParamSet.HasSqlVarInSelect) {
-                ParamSet.HasSqlVarInSelect = _GetBoolWhetherHasRangeInSql(specFldNode);
+            Add2AllExpr_(specFldNode, SqlType);
+            if (!ParamSet.ReqCalcFill) {
+                ParamSet.ReqCalcFill = HasGroupByItem_(specFldNode);
             }
         }
     }
@@ -801,7 +801,7 @@ public class cRuleProcedure : cRuleBase {
             where.Add(dummyExp);
         }
 
-        _getRangeForSqlVar(expOut, "where");
+        Add2AllExpr_(expOut, "where");
     }
     private void _getProcedureSelectAndExecSql_from(ref Dictionary<string, string> from) {
         bool hasParams = ParamSet.Count > 0;
@@ -1062,7 +1062,7 @@ public class cRuleProcedure : cRuleBase {
             ruleNode.AppendChild(FillManner.SaveManner(doc));
         }
         if (ParamSet.Count > 0) {
-            ruleNode.AppendChild(ParamSet.ToXml(doc));
+            ruleNode.AppendChild(ParamSet.Serialize(doc));
         }
         return ruleNode;
     }
@@ -1074,7 +1074,7 @@ public class cRuleProcedure : cRuleBase {
         if (ParamSet.Count == 0) {
             return "";
         }
-        bool tempIfAlreadyOpen = FillManner.Count == 0 && ParamSet.HasOutputParam();
+        bool tempIfAlreadyOpen = FillManner.Count == 0 && ParamSet.WhetherExistsOutput();
         string tmpFldSql = "";
         object paramValue;
         int fldIndex;
@@ -1089,7 +1089,7 @@ public class cRuleProcedure : cRuleBase {
                     paramValue = "default";
                 }
                 else {
-                    paramValue = ParamSet.GetParamValue(param.Name);
+                    paramValue = ParamSet.GetPamaType(param.Name);
                 }
             }
             else if (rs.get_fieldType(fldIndex) == ESDataTypes.esMemo || rs.get_fieldType(fldIndex) == ESDataTypes.esString) {

@@ -123,7 +123,7 @@ public class cRuleQry : cRuleBase
     {
         get
         {
-            return ESQryRepo.bhe(this.RuleSpec);
+            return ESQryRepo.hasPara(this.RuleSpec);
         }
     }
 

@@ -861,7 +861,7 @@ public class cRuleQryRepo:BOSet
         x.FillManner.DtNameDest= Pubfunc.getNodeAttr(manner, "DtNameDest");
         ESRtTableRepo rtTableRepo = new ESRtTableRepo();
         rtTableRepo.Connect(this.m_oDba);
-        ESRtTable tab = rtTableRepo.csv(rtId, x.FillManner.DtNameDest);
+        ESRtTable tab = rtTableRepo.GetBO_onRtIdRttName(rtId, x.FillManner.DtNameDest);
         if (tab == null)
         {
             this.SetErr(rtTableRepo.ErrInfo);

@@ -97,7 +97,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             rt.WebApiApiTIdDest = sbt.GetFldValue<int>("ApiTid", i);
             rt.TabType = (CESEnum_WebApiTabType)sbt.GetFldValue<int>("TabType", i);
             rt.WebApiFldName = sbt.GetFldValue<string>("FldName", i);
-            rt.WebApiTabName = sbt.GetFldValue<string>("TabName", i);
+            rt.m_sTabName = sbt.GetFldValue<string>("TabName", i);
             rt.BaseType = (CESEnum_BaseType)sbt.GetFldValue<int>("BaseType", i);
 
             // Keyed by the destination field id in text form.
@@ -545,7 +545,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             fldName = Pubfunc.getNodeAttr(ele, "FldName", "");
             // baseType comes back through ref for each field. A result of 0 skips the entry
             // without an error.
-            int n = webs.def(rule.WebApiIdDest, Pubfunc.getNodeAttr(ele, "TabName", ""), fldName, ref baseType);
+            int n = webs.GetApiFId(rule.WebApiIdDest, Pubfunc.getNodeAttr(ele, "TabName", ""), fldName, ref baseType);
             if (n == 0)
             {
                 continue;

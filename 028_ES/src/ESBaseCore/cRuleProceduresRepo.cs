@@ -862,7 +862,7 @@ namespace ESBaseCore
             {
                 ESRtTableRepo xta = new ESRtTableRepo();
                 xta.Connect(this.m_oDba);
-                xt = xta._GetOneByDtName(rtId, r.DtNameDest);
+                xt = xta.GetBO_onRtIdRttName(rtId, r.DtNameDest);
                 if (xt == null)
                 {
                     SetErr(xta.ErrInfo);
@@ -1135,7 +1135,7 @@ namespace ESBaseCore
                         while (!rs.eof)
                         {
                             pname = rs.get_fieldsText("pname");
-                            pOld = psExist._f_ByName(pname);
+                            pOld = psExist.GetOutputPara(pname);
                             r.ParamSet.Add(pname, //Name
                                 rs.get_fieldsText("dataType"), //DataType
                                 rs.get_fieldsInt("max_length", 0), //L
@@ -1158,7 +1158,7 @@ namespace ESBaseCore
                     if (r.RuleType == Enum_RuleType.eRuleProcedureQry)
                     {
                         string s;
-                        s = r.ParamSet._f_colNames();
+                        s = r.ParamSet.GetOutPutList();
                         if (r.SqlObjectInfo.IsFunctionTable)
                         {
                             // Table functions are wrapped in table(...) on every system except SQL
@@ -1193,7 +1193,7 @@ namespace ESBaseCore
                                 // not run for columns. The method returns success with FillManner
                                 // and RecordsetCols emptied, and the ParamSet just read stays in
                                 // place.
-                                if (r.ParamSet._f_AnyOutput())
+                                if (r.ParamSet.WhetherExistsOutput())
                                 {
                                     r.FillManner.Clear();
                                     r.SqlObjectInfo.RecordsetCols = "";
@@ -1208,7 +1208,7 @@ namespace ESBaseCore
                         }
 
                         // The object is actually executed here, with the argument text from
-                        // ParamSet._f_colNames(), and only the result's field names are used. Only
+                        // ParamSet.GetOutPutList(), and only the result's field names are used. Only
                         // query-type rules reach this point; other rule types keep their
                         // FillManner unchanged.
                         rs = m_oDba.ExecQuery(sql, null);
@@ -1236,7 +1236,7 @@ namespace ESBaseCore
                                     // A column-type object can return an unnamed field; "col"
                                     // gives it a usable key, matching the alias used in the
                                     // scalar-function query above.
-                                    if (r.SqlObjectInfo.Type == Enum_SqlObjectType.column && string.IsNullOrEmpty(fldName)) fldName = "col";
+                                    if (r.SqlObjectInfo.Type == Enum_SqlObjectType.FN && string.IsNullOrEmpty(fldName)) fldName = "col";
                                     Pubfunc.f_appItemToList(fldName, ref r.SqlObjectInfo.RecordsetCols, ",");
                                     if (fsExist.ContainsKey(fldName))
                                     {

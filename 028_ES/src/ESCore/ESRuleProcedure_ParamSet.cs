@@ -49,6 +49,11 @@ namespace ESCore
         internal string NameRef = ""; // 引用参数名称
 
         /// <summary>
+        /// 参数表达式解析后的SQL
+        /// </summary>
+        internal string InputExpr1 = "";
+
+        /// <summary>
         /// 顺序号
         /// </summary>
         public int Num = 0;

@@ -570,7 +570,7 @@ namespace ESCore
             rule.RuleRemark = Pubfunc.getNodeAttr(XmlE, "RuleRemark"); 
             rule.RtNameDest = Pubfunc.getNodeAttr(XmlE, "RtNameDest");
             // The target type id comes from its name in the XML, not from an id.
-            rule.RtIdDest = rtRepo.GetRtIdByName(rule.RtNameDest);
+            rule.RtIdDest = rtRepo.getRtIdByName(rule.RtNameDest);
             ESRtFieldRepo fieldRepo = new ESRtFieldRepo();
             fieldRepo.Connect(m_oDba);
             int rtfIdDest = 0;

@@ -136,7 +136,7 @@ namespace ESTypeDesign
 
                 // DtNameDest is not stored by BOToTable_, so callers of Add must set it
                 // beforehand, as the import does.
-                if (!rp.TryCreateSysTempTableForRule(x.DtNameDest, 2))
+                if (!rp.CreateSpecialTable(x.DtNameDest, 2))
                 {
                     this.SetErr(rp.ErrInfo);
                     return false;
@@ -397,7 +397,7 @@ namespace ESTypeDesign
             cTmpRepo r = new cTmpRepo();
             r.Connect(this.m_oDba);
             // The destination template is given by name in the file and resolved to its id here.
-            rx.RtIdDest = r.GetIdByName(rx.RtNameDest);
+            rx.RtIdDest = r.GetRtIdByName(rx.RtNameDest);
 
             rx.DtNameDest = Pubfunc.getNodeAttr(oRuleNode, "DtNameDest", "");
 

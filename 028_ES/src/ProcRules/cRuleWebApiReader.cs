@@ -647,12 +647,12 @@ namespace ProcRules
                 // call.
                 m_xmllUtil.LoadXml(expr);
                 ofld.AppendChild(m_xmllUtil.DocumentElement);
-                getExprMark(ofld, "select");
+                Add2AllExpr_(ofld, "select");
                 // Once any item reports an aggregate, HasAggregate stays true. Later items cannot
                 // clear it.
                 if (!FillManner.HasAggregate)
                 {
-                    FillManner.HasAggregate = getExprSpec_getHintDrop(ofld);
+                    FillManner.HasAggregate = HasGroupByItem_(ofld);
                 }
                 // Per-item ordering applies only when no dropdown ordering is set. A dropdown
                 // order replaces the item orders completely.
@@ -711,7 +711,7 @@ namespace ProcRules
             // list.
             if (!string.IsNullOrEmpty(s1)) aColN0.Add(s1);
             if (!string.IsNullOrEmpty(s2)) aColN1.Add(s2);
-            getExprMark(s0, "where");
+            Add2AllExpr_(s0, "where");
         }
 
         // 2019-03-08本方法用于增添父子数据表之间的实际关系数据，解决悬挂问题
@@ -742,7 +742,7 @@ namespace ProcRules
             }
             if (!string.IsNullOrEmpty(s1)) aColN0.Add(s1);
             if (!string.IsNullOrEmpty(s2)) aColN1.Add(s2);
-            getExprMark(s0, "where");
+            Add2AllExpr_(s0, "where");
         }
 
         #endregion
@@ -755,21 +755,21 @@ namespace ProcRules
             // mean no condition.
             if (string.IsNullOrEmpty(ExecCondition)) return "";
             string s = ExecCondition;
-            return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
+            return GetConditonSpec_(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
         internal string GenStartCondSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             if (string.IsNullOrEmpty(StartCondText)) return "";
             string s = StartCondText;
-            return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
+            return GetConditonSpec_(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
         internal string GenStopCondSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             if (string.IsNullOrEmpty(StopCondText)) return "";
             string s = StopCondText;
-            return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
+            return GetConditonSpec_(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
         #endregion
@@ -829,7 +829,7 @@ namespace ProcRules
                 oFld.SetAttribute("fldName", oItem.WebApiFldName);
                 oFld.SetAttribute("finalSql", sBaseType);
                 oFld.AppendChild(oExp_1);
-                getExprMark(oFld, "select");
+                Add2AllExpr_(oFld, "select");
                 oUpSideKeys.Add(sApiKey, sBaseType);
             }
         }

@@ -374,7 +374,7 @@ namespace com.alvorio.elasticsearch.core
                 cRuleAgent agent = new cRuleAgent();
                 agent.Connect(this.m_oConnState);
                 agent.InitForApp("",this.m_oConnState.loginInfo.userId);
-                string desc = agent.Execute_caxWriter(ru, sCaxDbFile,caller);
+                string desc = agent.alw(ru, sCaxDbFile,caller);
                 if (string.IsNullOrEmpty(desc)) 
                 { 
                     SetErr(agent.ErrInfo);
@@ -408,7 +408,7 @@ namespace com.alvorio.elasticsearch.core
                 bot.SetFilter("CaxDocType", (int)caxDocType);
                 noWC = false;
             }
-            if (!this.GetAll_(false, noWC, false, false, "", "RuleId,RuleName,Op,UpdTime")) return null;
+            if (!this.GetList(false, false, "", noWC, "RuleId,RuleName,Op,UpdTime")) return null;
             cRuleCadWriters objs = new cRuleCadWriters();
             cRuleCadWriter item = null;
             for (int i = 0; i < MainTable.RecordNum; i++)
@@ -439,7 +439,7 @@ namespace com.alvorio.elasticsearch.core
                 }
                 noWC = false;
             }
-            if (!this.GetAll_(false, noWC, false, false, "", "RuleId,RuleName,Op,UpdTime")) return null;
+            if (!this.GetList(false, false, "", noWC, "RuleId,RuleName,Op,UpdTime")) return null;
             cRuleCadWriters objs = new cRuleCadWriters();
             cRuleCadWriter item = null;
             for (int i = 0; i < MainTable.RecordNum; i++)

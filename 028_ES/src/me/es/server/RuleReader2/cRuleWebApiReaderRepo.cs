@@ -422,7 +422,7 @@ namespace me.es.server.RuleReader2
                 fid.WebApiApiTIdDest = dt.GetFldValue<int>("ApiTid", i);
                 fid.TabType = (CESEnum_WebApiTabType)dt.GetFldValue<int>("TabType", i);
                 fid.WebApiFldName = dt.GetFldValue<string>("FldName", i);
-                fid.TabName = dt.GetFldValue<string>("TabName", i);
+                fid.m_sTabName = dt.GetFldValue<string>("TabName", i);
                 fid.BaseType = (CESEnum_BaseType)dt.GetFldValue<int>("BaseType", i);
                 // The key is the web API field id as text, so field 42 is stored under "42".
                 w.FillMannerReq.Add(fid.WebApiApiFIdDest.ToString(), fid, fid.WebApiApiFIdDest);
@@ -1165,7 +1165,7 @@ namespace me.es.server.RuleReader2
             //根据Dest设置查找是否存在
             ESRtTableRepo rr = new ESRtTableRepo();
             rr.Connect(m_oDba);
-            ESRtTable rt = rr.GetOneByName(rtId, fr.FillManner.DtNameDest);
+            ESRtTable rt = rr.GetBO_onRtIdRttName(rtId, fr.FillManner.DtNameDest);
             // If the target table named by DtNameDest is not found under rtId, the import stops
             // with rr's error before anything is saved.
             if (rt == null)
@@ -1243,7 +1243,7 @@ namespace me.es.server.RuleReader2
             {
                 fldName = Pubfunc.getNodeAttr(e, "FldName", "");
 
-                int fid = webApis.GetFldIdByName(fr.WebApiIdDest, Pubfunc.getNodeAttr(e, "TabName", ""), fldName, ref bt);
+                int fid = webApis.GetApiFId(fr.WebApiIdDest, Pubfunc.getNodeAttr(e, "TabName", ""), fldName, ref bt);
                 // An id of 0 means the field was not found under this API and TabName, and the
                 // item is dropped.
                 if (fid == 0)
