@@ -246,7 +246,7 @@ public static class RulePubFunc
 
             prefix = " or "; //不再支持以前条件只有2个的情况
 
-            itemStr = SqlHelper.gra(item, ref paramns, prefix, dt, dba.DBMSType);
+            itemStr = SqlHelper.Cond2WhereExpr(item, ref paramns, prefix, dt, dba.DBMSType);
             retFilter += item.LeftBracket;
             retFilter += itemStr;
             retFilter += item.RightBracket;

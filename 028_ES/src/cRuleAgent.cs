@@ -835,7 +835,7 @@ public class cRuleAgent:BaseDBOperator
                     akj(m_oRuleQry.m_oRuleSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                     rsParams = srvDba.CommitQuery(sql, null, null, true);
-                    DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rsParams);
+                    DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rsParams, "");
                 }
 
                 cESM esm = new cESM();
@@ -1123,8 +1123,8 @@ public class cRuleAgent:BaseDBOperator
                 return false;
             }
 
-            DBHelper.DataDecryptSM4_rs(rs);
-            DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs);
+            DBHelper.DataDecryptSM4_rs(rs, "");
+            DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs, "");
             cRuleProcedure proc;
             if (m_oProcedures.ContainsKey(ruleId))
             {
@@ -1266,8 +1266,8 @@ public class cRuleAgent:BaseDBOperator
 
             if (!m_oRuleQry.FillManner.HasMatchOp && !hasPicOrLink)
             {
-                DBHelper.DataDecryptSM4_rs(rs);
-                DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs);
+                DBHelper.DataDecryptSM4_rs(rs, "");
+                DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs, "");
                 if (!m_oLocalDba.SaveIntoLocalDB(rs, m_oDestLocalTable.TableName, m_tCaseInfo.KK, ordFlds))
                 {
                     throw new Exception(m_oLocalDba.errDescription);
@@ -2598,9 +2598,9 @@ public class cRuleAgent:BaseDBOperator
                         if (ru.RuleType == Enum_RuleType.eRuleNewWord || ru.RuleType == Enum_RuleType.eRuleWebApiWriter)
                         {
                             //保存地址新建生成案卷volso路径中可能有加密数据，此处做解密处理
-                            DBHelper.DataDecryptSM4_rs(a);
+                            DBHelper.DataDecryptSM4_rs(a, "");
                         }
-                        DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(a);
+                        DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(a, "");
                     }
                     
                     break;

@@ -81,7 +81,7 @@ public class cRuleInsDetail : cRuleBase
             if (!string.IsNullOrEmpty(ExecCond))
             {
                 XmlNode nodeCond = root.AppendChild(m_xmllUtil.CreateElement("cond"));
-                nodeCond.InnerXml = _getExecSQL(st, replaceDtName, replaceFldNames);
+                nodeCond.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
             return root.OuterXml;
         }

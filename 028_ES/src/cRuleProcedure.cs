@@ -705,7 +705,7 @@ public class cRuleProcedure : cRuleBase {
                     wrapSql = wrapSql.Replace("<<dropSql>>", "drop table if exists " + from[SqlObjectInfo.Alias]);
                 }
                 else {
-                    wrapSql = wrapSql.Replace("<<dropSql>>", SqlHelper.ToDynamicSql("drop table if exists " + from[SqlObjectInfo.Alias]));
+                    wrapSql = wrapSql.Replace("<<dropSql>>", SqlHelper.AddExecuteImmediate("drop table if exists " + from[SqlObjectInfo.Alias]));
                 }
                 sql = wrapSql;
             }
