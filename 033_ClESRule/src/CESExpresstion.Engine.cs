@@ -192,19 +192,11 @@ namespace ClESRule
         }
 
         /// <summary>
-        /// Renames the loaded tables and fields, so that formulas written with the new names
-        /// resolve: tables "old:new,…", fields "table.oldField:newField,…".
+        /// Renames the loaded data tables and fields, as the rule renames them in its formulas:
+        /// tables "old:new,…", fields "table.oldField:newField,…" (table as named before).
         /// </summary>
         public void ReplaceDtOrDfNames(string replaceDtName, string replaceFldNames)
         {
-            foreach (KeyValuePair<string, string> p in ParsePairs(replaceDtName))
-            {
-                ExpTable t;
-                if ((m_dts.TryGetValue(p.Key, out t) || m_rtts.TryGetValue(p.Key, out t)) && !m_dts.ContainsKey(p.Value))
-                {
-                    m_dts[p.Value] = t;
-                }
-            }
             foreach (KeyValuePair<string, string> p in ParsePairs(replaceFldNames))
             {
                 int dot = p.Key.LastIndexOf('.');
@@ -215,10 +207,25 @@ namespace ClESRule
                 ExpTable t;
                 ExpField f;
                 string tab = Unbracket(p.Key.Substring(0, dot));
+                string newName = Unbracket(p.Value);
+                string oldName = Unbracket(p.Key.Substring(dot + 1));
                 if ((m_dts.TryGetValue(tab, out t) || m_rtts.TryGetValue(tab, out t))
-                    && t.Fields.TryGetValue(Unbracket(p.Key.Substring(dot + 1)), out f) && !t.Fields.ContainsKey(p.Value))
+                    && t.Fields.TryGetValue(oldName, out f) && !t.Fields.ContainsKey(newName))
                 {
-                    t.Fields[p.Value] = f;
+                    t.Fields.Remove(oldName);
+                    f.Name = newName;
+                    t.Fields[newName] = f;
+                }
+            }
+            foreach (KeyValuePair<string, string> p in ParsePairs(replaceDtName))
+            {
+                ExpTable t;
+                string newName = Unbracket(p.Value);
+                if (m_dts.TryGetValue(p.Key, out t) && !m_dts.ContainsKey(newName))
+                {
+                    m_dts.Remove(p.Key);
+                    t.Name = newName;
+                    m_dts[newName] = t;
                 }
             }
         }

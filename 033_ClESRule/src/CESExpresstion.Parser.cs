@@ -435,6 +435,13 @@ namespace ClESRule
                 doc.LoadXml(spec);
                 XmlElement root = doc.DocumentElement;
                 DBMSTypes dbms = (DBMSTypes)dbType;
+                // Names are bracketed for SQL Server only, as the rules write them (_AddSquareBrackets).
+                foreach (XmlElement f in root.SelectNodes("descendant-or-self::*[@primary]"))
+                {
+                    string p = f.GetAttribute("primary");
+                    int dot = p.LastIndexOf('.');
+                    f.SetAttribute("text", Quote(p.Substring(0, dot), dbms) + "." + Quote(p.Substring(dot + 1), dbms));
+                }
                 string where = "";
                 string having = "";
                 if (convertHaving && TypeOf(root) == ESRuleDataType.kDataTypeLogic)
@@ -465,6 +472,11 @@ namespace ClESRule
                 SetError(20, "Error in GetSpec: " + e.Message);
                 return false;
             }
+        }
+
+        private static string Quote(string name, DBMSTypes dbms)
+        {
+            return dbms == DBMSTypes.SqlServer ? "[" + name + "]" : name;
         }
 
         private static void Conjuncts(XmlElement n, List<XmlElement> list)
@@ -526,9 +538,9 @@ namespace ClESRule
                     return text + "(" + string.Join(",", a.ToArray()) + ")";
                 case ESRuleSymbolType.kFormFieldSymbol:
                     return RulePubFunc.GetTabAlias_(enum_fromTableType.tbThisFormData, m_rtId,
-                        int.Parse(n.GetAttribute("rttId")), n.GetAttribute("rttName"), dbms) + ".[" + n.GetAttribute("rtfName") + "]";
+                        int.Parse(n.GetAttribute("rttId")), n.GetAttribute("rttName"), dbms) + "." + Quote(n.GetAttribute("rtfName"), dbms);
                 case ESRuleSymbolType.esTextVariable:
-                    return "[" + n.GetAttribute("caxTName") + "].[" + n.GetAttribute("caxFName") + "]";
+                    return Quote(n.GetAttribute("caxTName"), dbms) + "." + Quote(n.GetAttribute("caxFName"), dbms);
                 default:
                     // Data fields ([T].[F]), system variables ({v…}, replaced when the rule runs) and keywords.
                     return text;
