@@ -474,6 +474,29 @@ namespace ClESRule
             }
         }
 
+        /// <summary>
+        /// With UseIsNull, a field compared is read with the DBMS null function, so that an empty
+        /// number counts as 0 and an empty text as ''.
+        /// </summary>
+        private static string WithIsNull(XmlElement n, string sql, DBMSTypes dbms)
+        {
+            ESRuleSymbolType sym = (ESRuleSymbolType)int.Parse(n.GetAttribute("symbol"));
+            if (sym != ESRuleSymbolType.kDataFieldSymbol && sym != ESRuleSymbolType.kFormFieldSymbol && sym != ESRuleSymbolType.esTextVariable)
+            {
+                return sql;
+            }
+            switch (TypeOf(n))
+            {
+                case ESRuleDataType.kDataTypeNum:
+                    return SqlHelper.IsNullFunc(dbms) + "(" + sql + ",0)";
+                case ESRuleDataType.kDataTypeString:
+                case ESRuleDataType.kDataTypeNText:
+                    return SqlHelper.IsNullFunc(dbms) + "(" + sql + ",'')";
+                default:
+                    return sql;
+            }
+        }
+
         private static string Quote(string name, DBMSTypes dbms)
         {
             return dbms == DBMSTypes.SqlServer ? "[" + name + "]" : name;
@@ -497,9 +520,10 @@ namespace ClESRule
             ESRuleSymbolType sym = (ESRuleSymbolType)int.Parse(n.GetAttribute("symbol"));
             string text = n.GetAttribute("text");
             List<string> a = new List<string>();
+            bool compare = sym == ESRuleSymbolType.kComparisonOperator || sym == ESRuleSymbolType.StringBeginWith;
             foreach (XmlElement c in n.ChildNodes)
             {
-                a.Add(ToSql(c, dbms));
+                a.Add(compare && UseIsNull ? WithIsNull(c, ToSql(c, dbms), dbms) : ToSql(c, dbms));
             }
             bool plusConcat = dbms == DBMSTypes.SqlServer;
             switch (sym)
