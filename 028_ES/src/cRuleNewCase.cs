@@ -59,7 +59,7 @@ public class cRuleNewCase : cRuleBase
             return;
         }
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
-        FillManner.atn(replaceDtName, replaceFldNames);
+        FillManner._replaceNameInfo(replaceDtName, replaceFldNames);
 
         if (FillerRtfId != 0)
         {
@@ -386,7 +386,7 @@ public class cRuleNewCase : cRuleBase
         specs_e.SetAttribute("RuleRemark", RuleRemark);
         specs_e.SetAttribute("ReSave", ReSave ? "1" : "0");
         specs_e.SetAttribute("ExecCond", ExecCond);
-        specs_e.AppendChild(FillManner.ato(doc));
+        specs_e.AppendChild(FillManner._exportInXmlStruct(doc));
         return specs_e;
     }
 }
