@@ -156,7 +156,7 @@ namespace ClESRule
             return true;
         }
 
-        /// <summary>Loads a CAX data dictionary (/dd/tabs/tab[@name]/flds/fld[@name]).</summary>
+        /// <summary>Loads a CAX data dictionary (/dd/tabs/tab[@name]/flds/fld[@name][@dt]).</summary>
         public bool SetCAXDD(int docType, string ddXml)
         {
             ClearError();
@@ -175,10 +175,7 @@ namespace ClESRule
                     ExpTable t = new ExpTable { Name = tab.GetAttribute("name") };
                     foreach (XmlElement fld in tab.SelectNodes("flds/fld"))
                     {
-                        int type;
-                        int.TryParse(fld.GetAttribute("dataType"), out type);
-                        t.Fields[fld.GetAttribute("name")] = new ExpField { Name = fld.GetAttribute("name"),
-                            DataType = type == 0 ? ESRuleDataType.kDataTypeString : (ESRuleDataType)type };
+                        t.Fields[fld.GetAttribute("name")] = new ExpField { Name = fld.GetAttribute("name"), DataType = CaxDataType(fld.GetAttribute("dt")) };
                     }
                     m_caxTabs[t.Name] = t;
                 }
@@ -188,6 +185,26 @@ namespace ClESRule
             {
                 SetError(4, "Error in SetCAXDD: " + e.Message);
                 return false;
+            }
+        }
+
+        // The engine's type of a CAX field (its dd "dt"), as CaxFunc.GetSqlDataType_ types its column.
+        private static ESRuleDataType CaxDataType(string dt)
+        {
+            int v;
+            int.TryParse(dt, out v);
+            switch ((CESEnum_CAXDataType)v)
+            {
+                case CESEnum_CAXDataType.CAXDD_DATATYPE_BOOL:
+                case CESEnum_CAXDataType.CAXDD_DATATYPE_INTEGER:
+                case CESEnum_CAXDataType.CAXDD_DATATYPE_ENUM:
+                case CESEnum_CAXDataType.CAXDD_DATATYPE_REFINT:
+                case CESEnum_CAXDataType.CAXDD_DATATYPE_REAL:
+                    return ESRuleDataType.kDataTypeNum;
+                case CESEnum_CAXDataType.CAXDD_DATATYPE_DATE:
+                    return ESRuleDataType.kDataTypeDate;
+                default:
+                    return ESRuleDataType.kDataTypeString;
             }
         }
 
