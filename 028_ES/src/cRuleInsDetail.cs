@@ -94,60 +94,105 @@ public class cRuleInsDetail : cRuleBase
 
     private void _GenOneSpec(out string sql, out string sqlResave, bool bFormDataMode)
     {
+        Dictionary<string, string> hashDest = new Dictionary<string, string>();
         Dictionary<string, string> hFrom = new Dictionary<string, string>();
         List<string> condList = new List<string>();
+        List<string> condInHaving = new List<string>();
+        List<string> grpList = new List<string>();
         sqlResave = "";
 
+        // Cleared per pass, because GenSpec builds the usedb 0 and usedb 1 statements in turn.
         ClearAllExpr_();
         m_oExp.FormDataIn = bFormDataMode ? 1 : 0;
 
         ESDBTable dtDest = _DtDest();
         string dtDestId = _AddSquareBrackets(dtDest.Name);
-        string cols = "";
-        string vals = "";
         string oneVal = "";
         foreach (CESType_URuleFill setM in SetManner)
         {
             _ParseExpression(ref m_oAllExpr, setM.Expr, (ESRuleDataType)setM.BaseType, ref oneVal, "select");
             setM.FinalSql = oneVal;
             setM.RealFldName = dtDest.Fields.Item(setM.FldName).RealName;
-            Pubfunc.f_appItemToList(setM.RealFldName, ref cols, ",", false);
-            Pubfunc.f_appItemToList(oneVal, ref vals, ",", false);
+            hashDest.Add(setM.RealFldName, oneVal);
         }
-        _AddCond(FilterCond, condList);
-        _AddCond(Matcher, condList);
+        _AddCond(FilterCond, condList, condInHaving);
+
+        // The new rows belong to the case of RtIdDest that Matcher picks through its table; without
+        // a Matcher, to the case of the source rows.
+        string caseTab = "";
+        if (!string.IsNullOrEmpty(Matcher))
+        {
+            caseTab = _AddCond(Matcher, condList, condInHaving);
+            if (string.IsNullOrEmpty(caseTab))
+                throw new ESUserInputException(string.Format("The matching condition of rule {0} names no table of the destination.", RuleName));
+            condList.Add(string.Format("{0}.{1}='{2}'", caseTab, _sysFldName(CESEnum_SysFld.sysRtId), RtIdDest));
+        }
 
         getSql_procSysVar_case(ref hFrom, ref condList);
         getSql_getFrom(ref hFrom, true);
-        // The rows are read from the source tables only: the destination table is written.
+        // The destination table is written, not read.
         if (hFrom.ContainsKey(dtDestId))
             hFrom.Remove(dtDestId);
         getSql_getJoinRcId(ref condList, hFrom);
+        bool bHasGrp = false;
+        getSql_getGroupBy(ref bHasGrp, ref grpList, null, bFormDataMode);
         if (bFormDataMode)
             getSql_formVarInDB(ref hFrom, ref condList);
+        if (caseTab == "")
+        {
+            foreach (string key in hFrom.Keys)
+            {
+                caseTab = key;
+                break;
+            }
+            if (caseTab == "")
+                throw new ESUserInputException(string.Format("Rule {0} reads no table to take the case of the new rows from.", RuleName));
+        }
+        string caseRcId = caseTab + "." + _sysFldName(CESEnum_SysFld.sysRcId);
+        hashDest.Add(_sysFldName(CESEnum_SysFld.sysRtId), "'" + RtIdDest + "'");
+        hashDest.Add(_sysFldName(CESEnum_SysFld.sysRcId), caseRcId);
+        if (bHasGrp && !grpList.Contains(caseRcId))
+            grpList.Add(caseRcId);
 
-        Pubfunc.f_appItemToList(_sysFldName(CESEnum_SysFld.sysRtId), ref cols, ",", false);
-        Pubfunc.f_appItemToList("'" + RtIdDest + "'", ref vals, ",", false);
-
-        sql = string.Format("insert into {0}({1}) select {2}{3}", dtDestId, cols, DistinctFromSelf ? "distinct " : "", vals);
-        string from = Set2String_(hFrom, ",", true, " as ", false);
-        if (!string.IsNullOrEmpty(from))
-            sql += " from " + from;
+        sql = "select " + Set2String_(hashDest, ",", true, " as ", false);
+        if (hFrom.Count > 0)
+            sql += " from " + Set2String_(hFrom, ",", true, " as ", false);
         if (condList.Count > 0)
             sql += " where " + Set2String_(condList, " and ");
+        if (bHasGrp)
+        {
+            if (grpList.Count > 0)
+                sql += " group by " + Set2String_(grpList, ",");
+            if (condInHaving.Count > 0)
+                sql += " having " + Set2String_(condInHaving, " and ");
+        }
+        if (ReSave)
+            sqlResave = string.Format("select distinct {0} from {1}", _sysFldName(CESEnum_SysFld.sysRcId), "(" + sql + ") a");
+        sql = string.Format("insert into {0}({1}) {2}", dtDest.RefName(true), HashKey2String(hashDest, ","), sql);
     }
 
-    private void _AddCond(string cond, List<string> condList)
+    /// <summary>
+    /// Adds the condition cond to condList (its group-function part to condInHaving) and returns
+    /// the first table it names, bracketed as in the SQL.
+    /// </summary>
+    private string _AddCond(string cond, List<string> condList, List<string> condInHaving)
     {
         if (string.IsNullOrEmpty(cond))
-            return;
+            return "";
         string rule = "";
+        string having = "";
         bool hasGroupFunc = false;
-        _ParseExpression(ref m_oAllExpr, cond, ESRuleDataType.esBoolExpr, ref rule, ref hasGroupFunc, "where");
-        if (hasGroupFunc)
-            throw new ESUserInputException(35857, new string[] { cond });
+        XmlElement node = null;
+        _ParseExpression(ref m_oAllExpr, cond, ESRuleDataType.esBoolExpr, ref rule, ref having, ref hasGroupFunc, ref node, "where");
         if (!string.IsNullOrEmpty(rule))
             condList.Add("(" + rule + ")");
+        if (!string.IsNullOrEmpty(having))
+            condInHaving.Add("(" + having + ")");
+        XmlElement fld = node == null ? null : (XmlElement)node.SelectSingleNode("descendant-or-self::*[@primary]");
+        if (fld == null)
+            return "";
+        string primary = fld.GetAttribute("primary");
+        return _AddSquareBrackets(primary.Substring(0, primary.LastIndexOf('.')));
     }
 
     public void MakeDesc()
