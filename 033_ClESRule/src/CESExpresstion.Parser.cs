@@ -295,7 +295,9 @@ namespace ClESRule
                 case TokenKind.SysVar:
                     m_pos++;
                     string v = tk.Text.ToLowerInvariant();
-                    return Node(ESRuleSymbolType.kSysvarSymbol,
+                    // The login user's variables ({vUserName}, {vDept}, {vOrg} …) are user symbols.
+                    bool user = v.StartsWith("{vuser") || v.StartsWith("{vdept") || v.StartsWith("{vorg");
+                    return Node(user ? ESRuleSymbolType.kSysvarUserSymbol : ESRuleSymbolType.kSysvarSymbol,
                         v == "{vdate}" || v == "{vnow}" || v.EndsWith("date}") || v.EndsWith("time}") ? ESRuleDataType.kDataTypeDate : ESRuleDataType.kDataTypeString,
                         tk.Text);
                 case TokenKind.LParen:
@@ -647,6 +649,7 @@ namespace ClESRule
                 case ESRuleSymbolType.kFormFieldSymbol:
                 case ESRuleSymbolType.kConstantSymbol:
                 case ESRuleSymbolType.kSysvarSymbol:
+                case ESRuleSymbolType.kSysvarUserSymbol:
                 case ESRuleSymbolType.kConstKeywordSymbol:
                     return text;
                 default:
