@@ -3119,7 +3119,7 @@ public class cRuleAgent:BaseDBOperator
         return rs;
     }
 
-    internal void alu(IDBAccessor dbaDest, string spec, string rc1, bool useDb = true)
+    internal void CreateCalFld(IDBAccessor dbaDest, string spec, string rc1, bool useDb = true)
     {
         XmlElement specEle = GetSpecElement(spec, !useDb);
         string sql = Pubfunc.getNodeAttr(specEle, "rollbacksql", "");
