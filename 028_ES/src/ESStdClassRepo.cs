@@ -146,7 +146,7 @@ public class ESStdClassRepo : BOSet
     {
         // The call syntax depends on the DBMS: Oracle needs parentheses and GBase needs call. The
         // parameters bind by position as id, separator and StdType. The "," separator matches the
-        // comma-joined FullName built in GetStdClassTree.
+        // comma-joined FullName built in GetIdByFullName.
         string sql = "exec ES_p_AdjustStdClassPath ?,?,?";
         if (m_oDba.DBMSType == DBMSTypes.ORCL)
         {
@@ -391,7 +391,7 @@ public class ESStdClassRepo : BOSet
 
     //使用该类以纯Repo形式返回ID的方法很少，但唯此特别，因为目前不确定是否会加第二个这样的方法，
     //所以先不专门写entity类，直接在repo类中定义方法
-    internal int GetStdClassTree(string path, CESEnum_StdType stdType)
+    internal int GetIdByFullName(string path, CESEnum_StdType stdType)
     {
         // For a path such as "A,B,C", the method walks down one name at a time. It reuses an
         // existing child of the same StdType or adds a new one, then returns the Id of the last

@@ -419,7 +419,7 @@ public class ESStdTree : StdBase
     /// 返回xml格式信息
     /// </summary>
     /// <returns></returns>
-    internal string GetXml()
+    internal string ToExportDesc()
     {
         // The document exists only to create the element, and only its markup is returned.
         XmlDocument oDoc = new System.Xml.XmlDocument();

@@ -775,7 +775,7 @@ public class ESStd2dBarCode : StdBase
     /// Returns the standard as an XML string with a "std" root element and, when a logo file
     /// exists, copies the logo under byExportPath.
     /// </summary>
-    internal string p2D6D_Export(string byExportPath)
+    internal string ToExportDesc(string byExportPath)
     {
         XmlDocument doc = new XmlDocument();
         XmlElement xElemCfg;

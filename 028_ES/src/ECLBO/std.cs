@@ -397,7 +397,7 @@ namespace ECLBO
                 {
                     tre = trees.ItemById(f.TreeId);
                     if (tre != null)
-                        it.AppendChild(tre.ToXml(doc));
+                        it.AppendChild(tre.GetXml(doc));
                 }
             }
 
@@ -405,7 +405,7 @@ namespace ECLBO
         }
 
         //获得XML脚本
-        internal string ToXml(ESStdTrees trees = null)
+        internal string ToExportDesc(ESStdTrees trees = null)
         {
             XmlDocument doc = new XmlDocument();
             XmlElement e = ToXml(doc, trees);

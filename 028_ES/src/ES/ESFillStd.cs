@@ -676,7 +676,7 @@ namespace ES
             return xe;
         }
 
-        internal String toXmlSpec()
+        internal String ToExportDesc()
         {
             var doc = new System.Xml.XmlDocument();
             var xe = toXml(doc);

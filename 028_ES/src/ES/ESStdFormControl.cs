@@ -224,7 +224,7 @@ namespace ES
             return xmlObj;
         }
 
-        internal string dms()
+        internal string ToExportDesc()
         {
             // A throwaway document only supplies the element; its outer XML is returned.
             XmlDocument xmldoc = new XmlDocument();

@@ -795,7 +795,7 @@ namespace ESCore
             {
                 ESStdClassRepo classRepo = new ESStdClassRepo();
                 classRepo.Connect(this.m_oConnState, "", "");
-                fc.ClassId = classRepo.GetStdClassId(fc.ClassFullName, CESEnum_StdType.stdFormControl);
+                fc.ClassId = classRepo.GetIdByFullName(fc.ClassFullName, CESEnum_StdType.stdFormControl);
             }
 
             // Add assigns the new id, and that id is what the caller receives.

@@ -1559,7 +1559,7 @@ namespace ESCore3
                 classRepo.Connect(m_oConnState);
                 // The class path text is resolved to a class id. Without a path the tree is saved
                 // with no class.
-                tree.ClassId = classRepo.cxg(tree.ClassFullName, CESEnum_StdType.stdTree);
+                tree.ClassId = classRepo.GetIdByFullName(tree.ClassFullName, CESEnum_StdType.stdTree);
             }
 
             // The new tree goes through Add, so it gets a fresh Id, a compiled query and reference

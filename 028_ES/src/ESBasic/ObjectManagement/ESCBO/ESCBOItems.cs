@@ -112,11 +112,12 @@ namespace ESBasic.ObjectManagement.ESCBO
         public List<CESType_IdRec> IdRecs
         {
             get { return djj; }
+            internal set { djj = value; }
         }
 
 
         private List<CESType_IdPart> parts = new List<CESType_IdPart>();
-        internal List<CESType_IdUsed> djl = new List<CESType_IdUsed>(); 
+        internal List<CESType_IdUsed> UsedIds = new List<CESType_IdUsed>(); 
 
         private int NumPartCount
         {
@@ -351,7 +352,7 @@ namespace ESBasic.ObjectManagement.ESCBO
         /// needs more than numLen digits, the leading digit of dt is lost instead: numLen 2, dt 123
         /// gives 223, then "23".
         /// </summary>
-        internal string dkf(int dt = 1)
+        internal string IntToStr(int dt = 1)
         {
             string str = "";
             // Above 14 digits the double sum would no longer show every digit, so the decimal form
@@ -367,7 +368,7 @@ namespace ESBasic.ObjectManagement.ESCBO
             return str;
         }
 
-        internal int hmc
+        internal int MaxNum
         {
             // Largest value that fits in numLen digits. Example: numLen 4 gives 9999. When numLen
             // is 0 the result is 0.
@@ -379,14 +380,14 @@ namespace ESBasic.ObjectManagement.ESCBO
         /// user/department values, with dt as the running number. A case-specific part cannot be
         /// filled here, so it is always written as "?".
         /// </summary>
-        internal string dkh(CESType_SysVar host, int dt = 1)
+        internal string GetIdVal(CESType_SysVar host, int dt = 1)
         {
             string str = "";
 
             if (this.PartNum == 0)
             {
-                // With an empty rule this throws instead of returning an empty string, unlike dki
-                // and dkj.
+                // With an empty rule this throws instead of returning an empty string, unlike GetIdPrefix
+                // and GetIdYmd.
                 throw new ESUserInputException(1524);
             }
 
@@ -465,7 +466,7 @@ namespace ESBasic.ObjectManagement.ESCBO
 
                     case CESEnum_IdPartType.Num:
                         // Uses the part's own length rather than numLen. The double is used
-                        // without the decimal branch of dkf, so very long lengths are not handled
+                        // without the decimal branch of IntToStr, so very long lengths are not handled
                         // the same way.
                         str += (Math.Pow(10, part.NumLen) + dt).ToString().Substring(1);
                         break;
@@ -484,7 +485,7 @@ namespace ESBasic.ObjectManagement.ESCBO
         /// <param name="host"></param>
         /// <param name="skipYmd"></param>
         /// <returns></returns>
-        internal string dki(CESType_SysVar host, bool skipYmd = false)
+        internal string GetIdPrefix(CESType_SysVar host, bool skipYmd = false)
         {
             string str = "";
 
@@ -571,7 +572,7 @@ namespace ESBasic.ObjectManagement.ESCBO
 
                     case CESEnum_IdPartType.thisCaseVar:
                         // A case-specific part uses its FixText when one is set. When it is empty,
-                        // "?" is written, as in dkh.
+                        // "?" is written, as in GetIdVal.
                         if (string.IsNullOrEmpty(part.FixText))
                         {
                             str += "?";
@@ -598,7 +599,7 @@ namespace ESBasic.ObjectManagement.ESCBO
         /// matches the rule that only fixed text may follow the number. If there is no Num part,
         /// the result is empty.
         /// </summary>
-        internal string dkj()
+        internal string GetIdYmd()
         {
             string str = "";
 
@@ -632,7 +633,7 @@ namespace ESBasic.ObjectManagement.ESCBO
         /// Saves the rule as a single "std" element with one StdVal child per part, in part order.
         /// StdType is always written as 2. Enum values are written as their integer codes.
         /// </summary>
-        internal string dkk()
+        internal string ToExportDesc()
         {
             XmlDocument doc = new XmlDocument();
             XmlElement x_module = doc.CreateElement("std");
