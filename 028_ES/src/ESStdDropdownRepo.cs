@@ -248,7 +248,7 @@ public class ESStdDropdownRepo : BOSet
         bool inTrans = false;
         try
         {
-            if (x.Ds.DsType == (int)CESEnum_DsType.dsDB)
+            if (x.Ds.DsType == 1)
                 x.RefreshDbSpec(m_oConnState, "", "");
             //先做以下两步再开始事务
             int newid = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdStdId);
@@ -297,7 +297,7 @@ public class ESStdDropdownRepo : BOSet
         bool inTrans = false;
         try
         {
-            if (x.Ds.DsType == (int)CESEnum_DsType.dsDB)
+            if (x.Ds.DsType == 1)
                 x.RefreshDbSpec(m_oConnState, "", "");
             x.RefreshDesigner_(m_oConnState);
             WriteBO(x);
@@ -499,7 +499,7 @@ public class ESStdDropdownRepo : BOSet
             if (filter.ClassId != 0)
                 MainTable.SetFilter("Path", string.Format("%.{0}.%", filter.ClassId), "like");
             if (filter.FromDbOnly)
-                MainTable.SetFilter("DsType", (int)CESEnum_DsType.dsDB);
+                MainTable.SetFilter("DsType", 1);
             if (!string.IsNullOrEmpty(filter.Ids))
             {
                 string[] ids = filter.Ids.Split(',');
@@ -576,7 +576,7 @@ public class ESStdDropdownRepo : BOSet
             if (filter.ClassId != 0)
                 tb.SetFilter("Path", string.Format("%.{0}.%", filter.ClassId), "like");
             if (filter.FromDbOnly)
-                tb.SetFilter("DsType", (int)CESEnum_DsType.dsDB);
+                tb.SetFilter("DsType", 1);
 
             string flds = "StdId,StdName,BuiltIn,DtName,ClassFullName,CreUName,UpdUName,UpdTime,ClassId";
             flds = tb.FldNames(EnumFldPrefix.none, true, false, false, false, flds, true);

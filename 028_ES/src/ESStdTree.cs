@@ -93,7 +93,7 @@ public class ESStdTree : StdBase
     /// </summary>
     public ESStdValSet ValSet { get { return m_valSet; } }
 
-    internal ESType_RuleRelation RuleRela { get { return m_rela; } }
+    internal ESType_RuleRelation hmg { get { return m_rela; } }
     #endregion
 
     #region 公共方法
@@ -255,14 +255,14 @@ public class ESStdTree : StdBase
     }
 
     /// <summary>
-    /// _GetSpecSql
+    /// dok
     /// </summary>
     /// <param name="st"></param>
     /// <param name="strRuleId"></param>
     /// <param name="dtFilter"></param>
     /// <param name="selFlds"></param>
     /// <param name="selFldsTypes"></param>
-    internal void _GetSpecSql(CESTypeConnState st, string strRuleId = "", string dtFilter = "", string selFlds = "", string selFldsTypes = "")
+    internal void dok(CESTypeConnState st, string strRuleId = "", string dtFilter = "", string selFlds = "", string selFldsTypes = "")
     {
         //根据不同规则配置表对象
         cRuleQry ruleQry = new cRuleQry();
@@ -347,7 +347,7 @@ public class ESStdTree : StdBase
     public string GetSql(CESTypeConnState st)
     {
         // Runs with no rule id, no extra filter and no selected fields.
-        this._GetSpecSql(st);
+        this.dok(st);
         return ExpSpec;
     }
 
@@ -386,9 +386,9 @@ public class ESStdTree : StdBase
 
         // A value-list source writes its value set. Otherwise a multiflds tree writes its grade
         // fields under StdVals, and the other styles add no child element.
-        if (Ds.DsType == CESType_StdDt.ESDsType.Vals)
+        if (Ds.DsType == 0)
         {
-            aStdElm.AppendChild(ValSet.GetXml(oDoc));
+            aStdElm.AppendChild(ValSet.toXml(oDoc));
         }
         else if (this.Style == CESEnum_TreeStyle.multiflds)
         {

@@ -66,7 +66,7 @@ public class StdBase : BOItem
     /// <param name="grpOp"></param>
     /// <param name="sysDate"></param>
     /// <returns></returns>
-    internal string p7202_FilterChildNode(XmlElement selectedNode, ref cESParams cfgParam, string grpOp, DateTime sysDate, DBMSTypes dbType)
+    internal string GetXmlCondSql(XmlElement selectedNode, ref cESParams cfgParam, string grpOp, DateTime sysDate, DBMSTypes dbType)
     {
         string strTableName = "";
         string strFldName = "";

@@ -27,12 +27,12 @@ namespace ECLBO
         /// <summary>
         /// 对于分组列表该属性是会在生成列表时进行一次预编从而节省第二次的打开时间而针对其它列表，该属性就不起作用
         /// </summary>
-        public CESEnum_ListGrpType GrpType = CESEnum_ListGrpType.GrpNoGrp;   //GrpType=True，表示是分组列表
+        public CESEnum_ListGrpType GrpType = CESEnum_ListGrpType.GrpNone;   //GrpType=True，表示是分组列表
 
         public bool NoPage = false;    //不分页
         public bool RepeatSel = false;    //是否允许同条数据重复选择进来
 
-        public CESEnum_StdListQryType QryType = CESEnum_StdListQryType.QryNone;
+        public CESEnum_StdListQryType QryType = CESEnum_StdListQryType.Like;
 
         public bool ThumbShowInGrid = false;    //在表格中显示图缩略图
         public bool MouseEnterShowPic = false;  //当鼠标停留时，显示图片
@@ -88,7 +88,7 @@ namespace ECLBO
         }
 
         //获得本列表相关的PE_RuleRelation对象
-        internal ESType_RuleRelation Rela
+        internal ESType_RuleRelation hmf
         {
             get
             {
@@ -209,7 +209,7 @@ namespace ECLBO
             if (string.IsNullOrEmpty(odtName) && string.IsNullOrEmpty(ndtName))
                 return;
             if (!string.IsNullOrEmpty(odtName))
-                this.Ds._ReplaceNames(odtName, ndtName);
+                this.Ds.dls(odtName, ndtName);
 
             if (!string.IsNullOrEmpty(this.Ds.DtFilter))
             {
@@ -218,7 +218,7 @@ namespace ECLBO
         }
 
         //生成一条语句的SQL
-        internal void GenSpec(CESTypeConnState st, string Cnstr = "", string Server = "", string odtName = "", string ndtName = "")
+        internal void ValidateAllDesigners_(CESTypeConnState st, string Cnstr = "", string Server = "", string odtName = "", string ndtName = "")
         {
             //此时需要生成表达式
             if (this.Ds.DsType == 1)
@@ -417,7 +417,7 @@ namespace ECLBO
         {
             // Called with no connection string, server or names, so only ExpSpec is returned; it
             // stays stale when DsType is not 1.
-            GenSpec(st);
+            ValidateAllDesigners_(st);
             return this.ExpSpec;
         }
 

@@ -202,7 +202,7 @@ namespace ES
         {
             XmlElement xmlObj = xmlDoc.CreateElement("std");
 
-            xmlObj.SetAttribute("StdType", ((int)CESEnum_StdSetYpe.eStdFormControl).ToString());
+            xmlObj.SetAttribute("StdType", ((int)CESEnum_StdType.stdFormControl).ToString());
             xmlObj.SetAttribute("Name", Name);
             xmlObj.SetAttribute("otherCanDesign", (OtherCanDesign ? 1 : 0).ToString());
             xmlObj.SetAttribute("DTName", Ds.DtName);
@@ -216,9 +216,9 @@ namespace ES
             xmlObj.SetAttribute("SplitChar", SplitChar );
 
             // The value set is written only for eDef_Singlt data sets.
-            if (Ds.DsType == (int)ESEnum_StdDsType.eDef_Singlt)
+            if (Ds.DsType == 0)
             {
-                xmlObj.AppendChild(ValSet.dlu(xmlDoc));
+                xmlObj.AppendChild(ValSet.toXml(xmlDoc));
             }
 
             return xmlObj;

@@ -757,7 +757,7 @@ namespace ESCore
                 XmlElement valSetElement = (XmlElement)ele.SelectSingleNode("StdVals");
                 if (valSetElement != null)
                 {
-                    fc.ValSet.DesignValSet_FromXmlNode(valSetElement);
+                    fc.ValSet.fromXml(valSetElement);
                 }
             }
             else

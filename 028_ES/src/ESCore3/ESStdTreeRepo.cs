@@ -1488,7 +1488,7 @@ namespace ESCore3
                 valsNode = (System.Xml.XmlElement)node.SelectSingleNode("StdVals");
                 if (valsNode != null)
                 {
-                    tree.ValSet.dlv(valsNode);
+                    tree.ValSet.fromXml(valsNode);
                 }
             }
             else //物理表
