@@ -79,7 +79,7 @@ public class ESSmCmdQry : cBO
     }
 
     int mvarId_;
-    new public int Id_
+    public int Id_0
     {
         get { return mvarId_; }
         internal set { mvarId_ = value; }
@@ -88,8 +88,8 @@ public class ESSmCmdQry : cBO
     internal override void __n280381b4c8703632d91e387f()
     {
         base.__n280381b4c8703632d91e387f();
-        // Copies the current Id into Id_ each time base data is refreshed.
-        Id_ = Id;
+        // Copies the current Id into Id_0 each time base data is refreshed.
+        Id_0 = Id;
     }
 
     /// <summary>
@@ -208,12 +208,12 @@ public class ESSmCmdQry : cBO
     /// <summary>
     /// 关系列表
     /// </summary>
-    internal ESType_RuleRelation hod
+    internal ESType_RuleRelation m_oHoDraw
     {
         get { return mvarRela; }
     }
 
-    internal void InitBySource(CESTypeConnState cnn, string orgName = "", string derived_ = "")
+    internal void GetSpec_(CESTypeConnState cnn, string orgName = "", string derived_ = "")
     {
         cRuleQry rr = new cRuleQry();
         rr.RuleName = Name;

@@ -4,7 +4,7 @@ using System.Net.Sockets;
 
 public class ESSmCmd_Fill : BOItem
 {
-    internal int iCmdId;
+    internal int IdOld;
     private int cmdId;
     /// <summary>
     /// The setter is internal, so code outside this assembly can read CmdId but not assign it.
@@ -18,13 +18,13 @@ public class ESSmCmd_Fill : BOItem
     public int CmdType;
 
     /// <summary>
-    /// On load, copies CmdId and CmdName into iCmdId and CmdName_0, so those keep the stored values
+    /// On load, copies CmdId and CmdName into IdOld and CmdName_0, so those keep the stored values
     /// after the public fields are edited.
     /// </summary>
     internal override void __n280381b4c8703632d91e387f()
     {
         ExistsInDB = true;
-        iCmdId = CmdId;
+        IdOld = CmdId;
         CmdName_0 = CmdName;
     }
 
@@ -33,14 +33,15 @@ public class ESSmCmd_Fill : BOItem
     internal string sCmdId = "";
     public string CmdDesc = "";
     public string RtId = "";
+    public string Db = "";
     public string Spec = "";
     public string SepaSigT = "";
     public string SepaSigR = "";
     public string SepaSigF = "";
     internal string SepaMacro = "";
 
-    internal Dictionary<string, string> dicSepaSigT = new Dictionary<string, string>();
-    internal Dictionary<string, string> dicSepaSigR = new Dictionary<string, string>();
-    internal Dictionary<string, string> dicSepaSigF = new Dictionary<string, string>();
+    internal Dictionary<string, string> dicRtName = new Dictionary<string, string>();
+    internal Dictionary<string, string> dicRtfName = new Dictionary<string, string>();
+    internal Dictionary<string, string> dicRtfBaseType = new Dictionary<string, string>();
 
 }

@@ -200,13 +200,13 @@ public class ESStdDropdownRepo : BOSet
             int i = 0;
             tb.SetFldValue("StdId", x.Id, x.Id_0, i);
             tb.SetFldValue("FldId", x.VFldId, i, false);
-            tb.SetFldValue("Op", (int)CESEnum_EleOp.CESOp_Column, i, false);//1
-            if (x.OrderType != CESEnum_OrdType.no)
+            tb.SetFldValue("Op", (int)CESEnum_StdFldOp.sfDropdown, i, false);//1
+            if (x.OrderType != CESEnum_OrdType.eOrderByNone)
             {
                 i++;
                 tb.SetFldValue("StdId", x.Id, x.Id_0, i);
                 tb.SetFldValue("FldId", x.OrderFldId, i, false);
-                tb.SetFldValue("Op", (int)CESEnum_EleOp.CESOp_OrderBy, i, false);//10
+                tb.SetFldValue("Op", (int)CESEnum_StdFldOp.sfDropdownOrder, i, false);//10
                 tb.SetFldValue("OrdType", (int)x.OrderType, i, false);
             }
         }
@@ -249,7 +249,7 @@ public class ESStdDropdownRepo : BOSet
         try
         {
             if (x.Ds.DsType == 1)
-                x.RefreshDbSpec(m_oConnState, "", "");
+                x.getExpSpec(m_oConnState, "", "");
             //先做以下两步再开始事务
             int newid = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdStdId);
             x.Id = newid;
@@ -272,7 +272,7 @@ public class ESStdDropdownRepo : BOSet
             bool brt = CommitTrans(ref inTrans);
             if (brt)
             {
-                x.ClearSaveState();
+                x.__n280381b4c8703632d91e387f();
                 LogAction((int)MsgNo.add_logFunc, GetErrMsg((int)MsgNo.add_logDesc, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
             }
             return brt;
@@ -298,7 +298,7 @@ public class ESStdDropdownRepo : BOSet
         try
         {
             if (x.Ds.DsType == 1)
-                x.RefreshDbSpec(m_oConnState, "", "");
+                x.getExpSpec(m_oConnState, "", "");
             x.RefreshDesigner_(m_oConnState);
             WriteBO(x);
 
@@ -323,7 +323,7 @@ public class ESStdDropdownRepo : BOSet
             bool brt = CommitTrans(ref inTrans);
             if (brt)
             {
-                x.ClearSaveState();
+                x.__n280381b4c8703632d91e387f();
                 LogAction((int)MsgNo.upd_logFunc, GetErrMsg((int)MsgNo.upd_logDesc, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
             }
             return brt;
@@ -400,7 +400,7 @@ public class ESStdDropdownRepo : BOSet
             }
 
 
-            if (x.Ds.DsType == (int)CESEnum_DsType.dsCustomed)
+            if (x.Ds.DsType == 0)
             {
                 BOTable tb = SubTable("ES_StdValSet");
                 tb.ClearValuesAndFilter();
@@ -442,7 +442,7 @@ public class ESStdDropdownRepo : BOSet
     /// <returns></returns>
     public bool RefreshSpec(ref ESStdDropdown x, CLDBCommon.IDBAccessor dba = null, string replaceDtName = "", string replaceFldNames = "")
     {
-        if (x.Ds.DsType == (int)CESEnum_DsType.dsCustomed)
+        if (x.Ds.DsType == 0)
             return true;
 
         bool inTrans = false;
@@ -451,7 +451,7 @@ public class ESStdDropdownRepo : BOSet
             if (dba != null) JoinTrans(dba);
 
             ESType_RuleRelation rr = new ESType_RuleRelation();
-            x.RefreshDbSpec(m_oConnState, replaceDtName, replaceFldNames);
+            x.getExpSpec(m_oConnState, replaceDtName, replaceFldNames);
 
             MainTable.ClearValues();
             MainTable.SetFldValue("StdId", x.Id, x.Id);
@@ -607,11 +607,11 @@ public class ESStdDropdownRepo : BOSet
         x.Ds.DsType = Pubfunc.getNodeAttr(xne, "dsType", 0);
         x.Ds.DtFilter = Pubfunc.getNodeAttr(xne, "dtFilter");
         x.Ds.UseIsNull = Pubfunc.getNodeAttr(xne, "useIsNull", 0) == 1;//没有处理专表的orderby
-        if (x.Ds.DsType == (int)CESEnum_DsType.dsCustomed)
+        if (x.Ds.DsType == 0)
         {
             XmlElement val = (XmlElement)xne.SelectSingleNode("StdVals");
             if (val != null)
-                x.ValSet.TryParse(val);
+                x.ValSet.fromXml(val);
         }
         else
         {
@@ -636,7 +636,7 @@ public class ESStdDropdownRepo : BOSet
         {
             ESStdClassRepo scr = new ESStdClassRepo();
             scr.Connect(m_oConnState);
-            x.ClassId = scr.GetPathId(x.ClassFullName, CESEnum_StdType.stdDropdown);//把路径加进去，如果路径已存在则什么都不做
+            x.ClassId = scr.GetIdByFullName(x.ClassFullName, CESEnum_StdType.stdDropdown);//把路径加进去，如果路径已存在则什么都不做
         }
         if (!Add(ref x))
             ThrowError(ErrInfo);

@@ -175,7 +175,7 @@ public class ESStdTree : StdBase
         if (!string.IsNullOrEmpty(oldTabName))
         {
             // Table references are renamed only when an old table name is given.
-            Ds._onTabRename(oldTabName, NewTabName);
+            Ds.dls(oldTabName, NewTabName);
         }
 
         //Filter的处理
@@ -359,8 +359,8 @@ public class ESStdTree : StdBase
     internal XmlElement GetXml(XmlDocument oDoc)
     {
         XmlElement aStdElm = oDoc.CreateElement("std");
-        // The type is taken from ESEnum_StdType.ESStdTree, not from the StdType property.
-        aStdElm.SetAttribute("StdType", ((int)ESStdTree).ToString());
+        // The type is CESEnum_StdType.stdTree, not the StdType property.
+        aStdElm.SetAttribute("StdType", ((int)CESEnum_StdType.stdTree).ToString());
         aStdElm.SetAttribute("Name", this.Name);
         aStdElm.SetAttribute("otherCanDesign", (this.OtherCanDesign == true ? "1" : "0"));
         aStdElm.SetAttribute("BuiltIn", (this.BuiltIn == true ? "1" : "0"));

@@ -1127,7 +1127,7 @@ public class MbFuncInfoRepository : BOSet
                 funcNode.SetAttribute("PrtCfg", f.PrtCfg);
                 if (!string.IsNullOrEmpty(f.Icon))
                 {
-                    funcNode.SetAttribute("Icon", ESBasic.Helpers.Pubfunc.File2Base64(f.Icon));
+                    funcNode.SetAttribute("Icon", Pubfunc.File2Base64(f.Icon));
                 }
                 funcNode.SetAttribute("WaterMarkingUseType", ((int)f.WaterMarkingUseType).ToString());
                 funcNode.SetAttribute("WaterMarkingUseRange", f.WaterMarkingUseRange);
@@ -1208,7 +1208,7 @@ public class MbFuncInfoRepository : BOSet
                             // Each entry is expected to look like "x.rtfId"; only the part after
                             // the dot is used as the field id.
                             rtfId = int.Parse(s.Split('.')[1]);
-                            ESBasic.Helpers.Pubfunc.f_appItemToList(rtts.FindFldFullName(rtfId), ref names);
+                            Pubfunc.f_appItemToList(rtts.FindFldFullName(rtfId), ref names);
                         }
                     }
 
@@ -1604,7 +1604,7 @@ public class MbFuncInfoRepository : BOSet
                         rtts.FindRtfsByFullName(s.Split('.')[0], s.Split('.')[1], ref autoSrtId, ref autoSrtfId);
                     }
                     // A name that cannot be resolved is still added, as "0.0".
-                    ESBasic.Helpers.Pubfunc.f_appItemToList(autoSrtId.ToString() + "." + autoSrtfId.ToString(), ref autoSaveIds);
+                    Pubfunc.f_appItemToList(autoSrtId.ToString() + "." + autoSrtfId.ToString(), ref autoSaveIds);
                 }
             }
 

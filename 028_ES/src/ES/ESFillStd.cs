@@ -518,7 +518,7 @@ namespace ES
         /// Holds the relation from the last successful getExpSpec; before that it is an empty
         /// relation.
         /// </summary>
-        internal ESType_RuleRelation hmd
+        internal ESType_RuleRelation Relation
         {
             get
             {

@@ -64,7 +64,7 @@ namespace ES
             get { return valSet; }
         }
 
-        internal ESType_RuleRelation hme
+        internal ESType_RuleRelation Relation
         {
             get { return ruleRelation; }
         }
@@ -151,7 +151,7 @@ namespace ES
             }
         }
 
-        internal void dmr(CESTypeConnState connState, string dataDic = "",
+        internal void RuleRelation_(CESTypeConnState connState, string dataDic = "",
                                         string chgdFld = "")
         {
             cRuleQry RuleQry = new cRuleQry();

@@ -470,7 +470,7 @@ namespace ESBaseModel
             // The same ObjType value that GetAll filters on. Existence is checked on the pair
             // ObjType and ObjName; on a false result, MainTable's error is copied.
             MainTable.SetFldValue("ObjType", 3);
-            bool bOk = MainTable.Exist("ObjType,ObjName");
+            bool bOk = MainTable.CheckKeyUnique("ObjType,ObjName");
             if (!bOk)
             {
                 SetErr(MainTable.ErrInfo);
@@ -813,7 +813,7 @@ namespace ESBaseModel
                     Pubfunc.f_appItemToList(varName + ":" + varVal, ref inPutVarStr);
                 }
                 rA.InputVar = inPutVarStr;
-                IESRecordset rs = rA.ApplySimple(m_smCmd.QrySpec, 0, Enum_ApplyLvl.esApplyTab, "", "", "");
+                IESRecordset rs = rA.ApplySimple(m_smCmd.QrySpec, 0, 1, "", "", "");
 
                 //一个数据都没有的情况,直接放弃,当作返回.
                 if (rs.eof)

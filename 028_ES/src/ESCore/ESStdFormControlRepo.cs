@@ -85,19 +85,19 @@ namespace ESCore
             this.AddFldInMain("OtherCanUpd", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
             this.AddFldInMain("UseIsNull", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
             this.AddFldInMain("ClassId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
-            this.AddFldInMain("Path", ESDataTypes.NVarchar, notUpdDB: true);
+            this.AddFldInMain("Path", ESDataTypes.NVarchar, isReadonly: true);
 
-            this.AddFldInMain("ClassFullName", ESDataTypes.NVarchar, notUpdDB: true);
-            this.AddFldInMain("DtName", ESDataTypes.NVarchar, notUpdDB: true);
+            this.AddFldInMain("ClassFullName", ESDataTypes.NVarchar, isReadonly: true);
+            this.AddFldInMain("DtName", ESDataTypes.NVarchar, isReadonly: true);
             
-            this.AddFldInMain("VFldId", ESDataTypes.Int, notUpdDB: true);
-            this.AddFldInMain("VFldName", ESDataTypes.NVarchar, notUpdDB: true);
-            this.AddFldInMain("OrdFldId", ESDataTypes.Int, notUpdDB: true);
-            this.AddFldInMain("OrdFldName", ESDataTypes.NVarchar, notUpdDB: true);
-            this.AddFldInMain("OrdType", ESDataTypes.Int, notUpdDB: true);
-            this.AddFldInMain("ControlType", ESDataTypes.Int, notUpdDB: true);
-            this.AddFldInMain("MaxOfRow", ESDataTypes.Int, notUpdDB: true);
-            this.AddFldInMain("SplitChar", ESDataTypes.NVarchar, notUpdDB: true);
+            this.AddFldInMain("VFldId", ESDataTypes.Int, isReadonly: true);
+            this.AddFldInMain("VFldName", ESDataTypes.NVarchar, isReadonly: true);
+            this.AddFldInMain("OrdFldId", ESDataTypes.Int, isReadonly: true);
+            this.AddFldInMain("OrdFldName", ESDataTypes.NVarchar, isReadonly: true);
+            this.AddFldInMain("OrdType", ESDataTypes.Int, isReadonly: true);
+            this.AddFldInMain("ControlType", ESDataTypes.Int, isReadonly: true);
+            this.AddFldInMain("MaxOfRow", ESDataTypes.Int, isReadonly: true);
+            this.AddFldInMain("SplitChar", ESDataTypes.NVarchar, isReadonly: true);
             
             // CheckUnique relies on this key.
             this.MainTable.AddAk("StdName,StdType");
@@ -368,7 +368,7 @@ namespace ESCore
                 {
                     // Original values are saved only after a commit. After a failed save, Id_0 and
                     // Name_0 still match what is stored.
-                    x.SaveOriginalValues_();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 if (bSuc)
                 {
@@ -433,7 +433,7 @@ namespace ESCore
                 bool bSuc = this.CommitTrans(ref bInTrans);
                 if (bSuc)
                 {
-                    x.SaveOriginalValues_();
+                    x.__n280381b4c8703632d91e387f();
                 }
                 if (bSuc)
                 {
@@ -663,7 +663,7 @@ namespace ESCore
                 this.MainTable.SetFilter("OtherCanUpd", 1);
                 // Shared controls (OtherCanUpd 1) are read first. The class, source and id filters
                 // set above stay in force for both queries.
-                if (!this.GetList(true, withDetail: !withDetail))
+                if (!this.GetList(true, selectMainOnly: !withDetail))
                 {
                     return null;
                 }
@@ -674,7 +674,7 @@ namespace ESCore
                 {
                     this.MainTable.SetFilter("OtherCanUpd", 0);
                     this.MainTable.SetFilter("CreUId", filter.DesignerId);
-                    if (!this.GetList(true, true, withDetail: !withDetail))
+                    if (!this.GetList(true, true, selectMainOnly: !withDetail))
                     {
                        return null;
                     }

@@ -729,7 +729,7 @@ namespace ESCore3
                         // compiled, so the saved Filter stays consistent with the new names.
                         if (!string.IsNullOrEmpty(dtName) || !string.IsNullOrEmpty(fldNames))
                         {
-                            filter = ESBasic.Helpers.RulePubFunc.ReplaceNameInExpr(filter,
+                            filter = RulePubFunc.ReplaceNameInExpr(filter,
                                 dtName, fldNames);
                             table.SetFldValue("Filter", filter, index: i);
                         }
@@ -864,7 +864,7 @@ namespace ESCore3
                 cRuleAgent agent;
                 agent = new cRuleAgent();
                 agent.Connect(m_oConnState, "", m_sLocalDbKey);
-                result = agent.ApplySimple(tree.ExpSpec, ESEnum.CESEnum_ExpressSpecStrOrSql.sql, 1, "", "", rtId, kk, null, true);
+                result = agent.ApplySimple(tree.ExpSpec, 0, 1, "", "", rtId, kk, null, true);
                 if (result == null)
                 {
                     SetErr(agent.ErrInfo);
@@ -1075,7 +1075,7 @@ namespace ESCore3
                 {
                     return false;
                 }
-                rs = ESBasic.Helpers.DBHelper.DataDecryptSM4_rs(rs);
+                rs = DBHelper.DataDecryptSM4_rs(rs);
                 BOTable table = CreateLocalTable(tree.Id, dba);
                 if (table == null)
                 {
@@ -1177,7 +1177,7 @@ namespace ESCore3
                 }
                 // Values are passed through DataDecryptSM4_rs before any keys are built, so keys,
                 // parents and duplicates are compared on the decrypted text.
-                rs = ESBasic.Helpers.DBHelper.DataDecryptSM4_rs(rs);
+                rs = DBHelper.DataDecryptSM4_rs(rs);
 
                 BOTable table = CreateLocalTable(tree.Id, dba);
                 if (table == null)
@@ -1282,7 +1282,7 @@ namespace ESCore3
                 {
                     return false;
                 }
-                rs = ESBasic.Helpers.DBHelper.DataDecryptSM4_rs(rs);
+                rs = DBHelper.DataDecryptSM4_rs(rs);
 
                 BOTable table = CreateLocalTable(tree.Id, dba);
                 if (table == null)
