@@ -102,7 +102,7 @@ public class MbFuncInfoRepository : BOSet
         x.WaterMarkingUseType = (CESEnum_WaterMarkingUseType)MainTable.GetFldValue<int>("WaterMarkingUseType", j);
         // With no watermark use type the stored range is ignored and reported as empty, so callers
         // need not clear it themselves.
-        if (x.WaterMarkingUseType == CESEnum_WaterMarkingUseType.none)
+        if (x.WaterMarkingUseType == CESEnum_WaterMarkingUseType.noUse)
         {
             x.WaterMarkingUseRange = "";
         }
@@ -443,7 +443,7 @@ public class MbFuncInfoRepository : BOSet
             return null;
         }
         x = FillFrom(0);
-        if (moreInfo && x.WaterMarkingUseType != CESEnum_WaterMarkingUseType.none)
+        if (moreInfo && x.WaterMarkingUseType != CESEnum_WaterMarkingUseType.noUse)
         {
             BOTable tab = this.SubTable("ES_TmpWaterMarking");
             tab.ClearValuesAndFilter();
@@ -518,7 +518,7 @@ public class MbFuncInfoRepository : BOSet
     private void FillToSubTable_WaterMarking(ESWaterMarking item, int j = 0)
     {
         BOTable tab = this.SubTable("ES_TmpWaterMarking");
-        tab.SetFldValue("RtId", item.RtId, item.OldRtId, j);
+        tab.SetFldValue("RtId", item.RtId, item._RtId, j);
         tab.SetFldValue("SheetId", 0, 0, j);
         tab.SetFldValue("WaterMarkingStyle", item.WaterMarking.Type, j);
         tab.SetFldValue("WaterMarkingContent", item.WaterMarking.Word, j);
@@ -531,7 +531,7 @@ public class MbFuncInfoRepository : BOSet
             // The Bitmap keeps the file locked until it is disposed, so it is disposed as soon as
             // the Base64 text is built.
             item.WaterMarking.Image = new Bitmap(item.WaterMarking.ImagePath);
-            String base64 = ESWaterMarking.GetString(item.WaterMarking.Image, item.WaterMarking.ImageFormat);
+            String base64 = ESWaterMarking.BitmapToBase64(item.WaterMarking.Image, item.WaterMarking.ImageFormat);
             if (String.IsNullOrEmpty(base64))
             {
                 tab.SetFldValue("WaterMarkingImage", null, j, false, null, Enum_FldValueState.isNull);
@@ -930,7 +930,7 @@ public class MbFuncInfoRepository : BOSet
             {
                 listRepo.Save(l);
             }
-            ele.DeleteRef(Enum_DataRef_RefType.eRefInMbList, l.ListId.ToString(), "", "", "", "", "");
+            ele.SetDataRef(Enum_DataRef_RefType.eRefInMbList, l.ListId.ToString(), "", "", "", "", "");
         }
         #endregion
 
@@ -950,7 +950,7 @@ public class MbFuncInfoRepository : BOSet
             // Data references for each scenario are cleared before its ranges are edited.
             foreach (var s in scenarios)
             {
-                ele.DeleteRef(Enum_DataRef_RefType.eRefInMbScenario, s.ScenarioId.ToString(), "", "", "", "", "");
+                ele.SetDataRef(Enum_DataRef_RefType.eRefInMbScenario, s.ScenarioId.ToString(), "", "", "", "", "");
                 foreach (var r in s.RangeList)
                 {
                     bool rgChg = false;
@@ -1149,7 +1149,7 @@ public class MbFuncInfoRepository : BOSet
                     {
                         using (Bitmap image = new Bitmap(f.ESWaterMarking.WaterMarking.ImagePath))
                         {
-                            funcNode.SetAttribute("WaterMarkingImage", ESWaterMarking.GetString(image, f.ESWaterMarking.WaterMarking.ImageFormat));
+                            funcNode.SetAttribute("WaterMarkingImage", ESWaterMarking.BitmapToBase64(image, f.ESWaterMarking.WaterMarking.ImageFormat));
                         }
                     }
                 }
@@ -1164,7 +1164,7 @@ public class MbFuncInfoRepository : BOSet
                         this.SetErr(listRepo.ErrInfo);
                         return "";
                     }
-                    string tmp = om0.ToXml2(rtts);
+                    string tmp = om0.ToXml(rtts);
                     // The list XML replaces InnerXml first; the later sections are appended with
                     // +=, so this line must stay first.
                     funcNode.InnerXml = tmp;
@@ -1174,14 +1174,14 @@ public class MbFuncInfoRepository : BOSet
                 #region 场景
                 {
                     MbScenarioRepository smRepo = new MbScenarioRepository(this.st);
-                    funcNode.InnerXml += smRepo.ToXml(f, rtts);
+                    funcNode.InnerXml += smRepo.ToXML(f, rtts);
                 }
                 #endregion
 
                 #region KPIS
                 {
                     MbKpiRepository kpiRepo = new MbKpiRepository(this.st);
-                    funcNode.InnerXml += kpiRepo.ToXml(f.LinkId);
+                    funcNode.InnerXml += kpiRepo.GetString(f.LinkId);
                 }
                 #endregion
 

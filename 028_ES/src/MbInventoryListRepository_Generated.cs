@@ -72,7 +72,7 @@ public partial class MbInventoryListRepository : BOSet
 	/// 根据列表ID获取MbInventoryList对象  
 	/// PStr_Repository_GetOne方法中调用的函数,不可删除
 	/// </summary>
-	public MbInventoryList GetOne(int listId, ESRtTables rtts)
+	public MbInventoryList GetOne(int listId, ESRtTables rtts = null)
 	{
 		// ListId 0 marks an unsaved list, so it returns null without touching the database or
 		// setting an error.

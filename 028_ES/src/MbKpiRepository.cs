@@ -160,7 +160,7 @@ public class MbKpiRepository : BOSet
             ThrowError(ErrInfo);
         }
         // Runs only after KPId has been assigned and the row added.
-        data.GenerateItemId();
+        data.__n280381b4c8703632d91e387f();
     }
 
     private void SaveDataRow(MbKpi data)
@@ -727,7 +727,7 @@ public class MbKpiRepository : BOSet
 
         MbKpiItemRepository itemDao = new MbKpiItemRepository(st);
         // The item markup becomes the inner XML of the MbKpi element.
-        node.InnerXml = itemDao.GetString(item);
+        node.InnerXml = itemDao.GetKpItemsState(item);
 
         return node.OuterXml;
     }

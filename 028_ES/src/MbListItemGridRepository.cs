@@ -16,12 +16,12 @@ public class MbListItemGridRepository : BOSet
 	{
 		MainTable.SetTableName("ES_MbListItemGrid", "ES_v_MbListItemGrid");
 
-		MainTable.AddField("ListItemId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+		MainTable.AddField("ListItemId", ESDataTypes.Int, isPk: true, sysIdName: CESEnum_SysId.none);
 		MainTable.AddField("FldIndex", ESDataTypes.Int, sysIdName: CESEnum_SysId.none );
-        MainTable.AddField("TabId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldName", ESDataTypes.String, strLen: 256, syscolId: CESEnum_SysId.none, canNull: true);
-        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, pkAutoIncreaseTag: false);
+        MainTable.AddField("TabId", ESDataTypes.Int, isPk: true, sysIdName: CESEnum_SysId.none);
+        MainTable.AddField("FldId", ESDataTypes.Int, isPk: true, sysIdName: CESEnum_SysId.none);
+        MainTable.AddField("FldName", ESDataTypes.String, strLen: 256, sysIdName: CESEnum_SysId.none, dftWhenNull: false);
+        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, isIdentity: false);
     }
 
     //  备用于查询模式的表达式定义
@@ -29,12 +29,12 @@ public class MbListItemGridRepository : BOSet
     {
         MainTable.SetTableName("ES_MbListItemGrid", "ES_v_MbListItemGridForQry");
 
-        MainTable.AddField("ListItemId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
+        MainTable.AddField("ListItemId", ESDataTypes.Int, isPk: true, sysIdName: CESEnum_SysId.none);
         MainTable.AddField("FldIndex", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
-        MainTable.AddField("TabId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldId", ESDataTypes.Int, isPk: true, syscolId: CESEnum_SysId.none);
-        MainTable.AddField("FldName", ESDataTypes.String, strLen: 256, syscolId: CESEnum_SysId.none, canNull: true);
-        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, pkAutoIncreaseTag: false);
+        MainTable.AddField("TabId", ESDataTypes.Int, isPk: true, sysIdName: CESEnum_SysId.none);
+        MainTable.AddField("FldId", ESDataTypes.Int, isPk: true, sysIdName: CESEnum_SysId.none);
+        MainTable.AddField("FldName", ESDataTypes.String, strLen: 256, sysIdName: CESEnum_SysId.none, dftWhenNull: false);
+        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, isIdentity: false);
     }
 
     public MbListItemGridRepository()
@@ -117,7 +117,7 @@ public class MbListItemGridRepository : BOSet
             ClearValuesAndFilter();
             SetFldValues(x, 0);
 
-            if (!MainTable.Add2DB( replyPrimaryKeyVal: true))
+            if (!MainTable.Add2DB())
             {
                 SetErr(MainTable.ErrInfo);
                 return false;

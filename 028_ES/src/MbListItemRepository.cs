@@ -56,8 +56,8 @@ public class MbListItemRepository : BOSet
         // Guarded so that building several repositories does not append the chart segment to the
         // shared directory string more than once.
         string chartDir = System.IO.Path.DirectorySeparatorChar + "chart" + System.IO.Path.DirectorySeparatorChar;
-        if (!MainTable._Edir_To_DirChart.Contains(chartDir))
-            MainTable._Edir_To_DirChart += "chart" + System.IO.Path.DirectorySeparatorChar;
+        if (!MainTable.SourceFilePath.Contains(chartDir))
+            MainTable.SourceFilePath += "chart" + System.IO.Path.DirectorySeparatorChar;
     }
 
     /// <summary>
@@ -118,7 +118,7 @@ public class MbListItemRepository : BOSet
     private string chartFilePath(string fileName)
     {
         if (string.IsNullOrEmpty(fileName)) return null;
-        string dir = MainTable._Edir_To_DirChart;
+        string dir = MainTable.SourceFilePath;
         string sep = System.IO.Path.DirectorySeparatorChar.ToString();
         string baseDir = System.IO.Path.GetFullPath(string.IsNullOrEmpty(dir) ? "." : dir);
         if (!baseDir.EndsWith(sep)) baseDir += sep;
@@ -220,7 +220,7 @@ public class MbListItemRepository : BOSet
 
             ClearValuesAndFilter();
             writeListItem(x);
-            if (!MainTable.Add2DB(returnIdent:false))
+            if (!MainTable.Add2DB())
             { SetErr(MainTable.ErrInfo);return false; }
             // The new ListItemId is read back only for grid items, because only their columns need
             // it as a foreign key. If GridCols is null, the exception is caught and reported as a

@@ -47,12 +47,12 @@ public class MbListRepository : BOSet
 	{
 		MainTable.SetTableName("ES_MbList");
 
-		MainTable.AddField("ListId", ESDataTypes.Int, sysIdName: CESEnum_SysId.SysIdMbListId, isKey: true);
+		MainTable.AddField("ListId", ESDataTypes.Int, sysIdName: CESEnum_SysId.SysIdMbListId, isPk: true);
 		MainTable.AddField("ApplyTo", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
 		MainTable.AddField("ListItemMaxHeight", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
 		MainTable.AddField("ShowType", ESDataTypes.Int, sysIdName:  CESEnum_SysId.none);
         MainTable.AddField("State", ESDataTypes.Int, sysIdName: CESEnum_SysId.none);
-        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, pkAutoIncreaseTag: false);
+        MainTable.AddField("UpdTime", ESDataTypes.DateTime, sysIdName: CESEnum_SysId.none, isIdentity: false);
     }
 
 	private MbList GetCurDBOne( int nPos = 0)
@@ -162,7 +162,7 @@ public class MbListRepository : BOSet
             if (x.ListId == 0)
             {
                 // Add
-                if (!MainTable.Add2DB( replyPrimaryKeyVal: true))
+                if (!MainTable.Add2DB())
                 {
                     SetErr(MainTable.ErrInfo);
                     return false;
@@ -270,7 +270,7 @@ public class MbListRepository : BOSet
         
         foreach (MbListItem it in frm.Items)
         {
-            if (it.Mode == Enum_MbListItemMode.Field)
+            if (it.Mode == Enum_MbListItemMode.BindTableFld)
             {
                 string strRttId = it.TabId.ToString();
                 Pubfunc.f_appItemToList(strRttId, ref rr.RelaRtts);
@@ -383,7 +383,7 @@ public class MbListRepository : BOSet
         {
             if (item.ShowType != Enum_ListItemType.Grid)
             {
-                if (item.Mode == Enum_MbListItemMode.Field)
+                if (item.Mode == Enum_MbListItemMode.BindTableFld)
                 {
                     oldStr = item.PreviewContent;
                     item.PreviewContent = _replaceRtTblRtFldName(item.PreviewContent, 
@@ -391,7 +391,7 @@ public class MbListRepository : BOSet
 
                     if( oldStr != item.PreviewContent)
                     {
-                        _listItemRepo.Update(item);
+                        _listItemRepo.ItemSaveOnlyListItem(item);
                     }
                 }
                 else if (item.Mode == Enum_MbListItemMode.Custom)
@@ -406,7 +406,7 @@ public class MbListRepository : BOSet
                     {
                         item.PreviewContent = newStr;
                         item.CustomContent = newStr2;
-                        _listItemRepo.Update(item);
+                        _listItemRepo.ItemSaveOnlyListItem(item);
                     }
                 }
             }

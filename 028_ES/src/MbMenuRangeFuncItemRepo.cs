@@ -44,7 +44,7 @@ public class MbMenuRangeFuncItemRepo : BOSet
         MbMenuRangeFuncItem func = new MbMenuRangeFuncItem();
 
         func.ItemId = MainTable.GetFldValue<int>("ItemId", recIdx);
-        func.KeyValue = func.ItemId;
+        func.bakItemId = func.ItemId;
         func.MRId = MainTable.GetFldValue<int>("MRId", recIdx);
         func.RtId = MainTable.GetFldValue<string>("RtId", recIdx);
         func.OrdNum = MainTable.GetFldValue<int>("OrdNum", recIdx);
@@ -60,7 +60,7 @@ public class MbMenuRangeFuncItemRepo : BOSet
 
     private void _SetBO(MbMenuRangeFuncItem func, int recIdx = 0)
     {
-        MainTable.SetFldValue("ItemId", func.ItemId, func.KeyValue, recIdx);
+        MainTable.SetFldValue("ItemId", func.ItemId, func.bakItemId, recIdx);
         MainTable.SetFldValue("MRId", func.MRId, recIdx);
         MainTable.SetFldValue("RtId", func.RtId, recIdx);
         MainTable.SetFldValue("OrdNum", func.OrdNum, recIdx);

@@ -55,7 +55,7 @@ public class MbMenuRangeKpiRepo : MbMenuRangeRepo
         MbMenuRange baseMenu = menu;
         base._SetBO(ref baseMenu);
         BOTable subTable = this.SubTable("ES_MbMenuRangeKPI");
-        subTable.SetFldValue("MRId", menu.MRId, menu.keyOfFld, recIdx);
+        subTable.SetFldValue("MRId", menu.MRId, menu.bakMRId, recIdx);
         subTable.SetFldValue("KPId", menu.KPId, recIdx);
     }
     #endregion

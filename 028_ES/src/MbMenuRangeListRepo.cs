@@ -91,7 +91,7 @@ public class MbMenuRangeListRepo : MbMenuRangeRepo
         MbMenuRange baseMenu = menu;
         base._SetBO(ref baseMenu);
         BOTable subTable = this.SubTable("ES_MbMenuRangeList");
-        subTable.SetFldValue("MRId", menu.MRId, menu.keyOfFld, recIdx);
+        subTable.SetFldValue("MRId", menu.MRId, menu.bakMRId, recIdx);
         subTable.SetFldValue("FuncId", menu.FuncId, recIdx);
         subTable.SetFldValue("RecNum", menu.RecNum, recIdx);
     }

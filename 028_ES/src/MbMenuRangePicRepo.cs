@@ -108,7 +108,7 @@ public class MbMenuRangePicRepo : MbMenuRangeRepo
         MbMenuRange baseMenu = menu;
         base._SetBO(ref baseMenu);
         BOTable subTable = this.SubTable("ES_MbMenuRangePic");
-        subTable.SetFldValue("MRId", menu.MRId, menu.keyOfFld, recIdx);
+        subTable.SetFldValue("MRId", menu.MRId, menu.bakMRId, recIdx);
         subTable.SetFldValue("SubTitle", menu.SubTitle, recIdx);
         subTable.SetFldValue("Height", menu.Height, recIdx);
         subTable.SetFldValue("BgColor", menu.BgColor, recIdx);

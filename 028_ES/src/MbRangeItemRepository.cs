@@ -517,7 +517,7 @@ public class MbRangeItemRepository : BOSet
                     var stds1 = new ESStdListRepo();
                     stds1.Connect(this.st);
                     var std1 = stds1.GetOne(stdName);
-                    inner_xml1 = list1.ToXml2(std1);
+                    inner_xml1 = list1.ToXml(std1);
                 }
             }
             node.InnerXml += inner_xml1;

@@ -852,7 +852,7 @@ public class MbRangeRepository : BOSet
             oNode = rep.GetOne(range.ListId, rtts);
             // When ListId is nonzero, the detail list markup is appended after the items inside
             // the MbRange element.
-            sDetailList = oNode.DetailListToStrXML(rtts);
+            sDetailList = oNode.ToXml(rtts);
         }
         MbRangeItemRepository ItemRep = new MbRangeItemRepository(this.st);
         ndSerObj.InnerXml = ItemRep.ToXml(range.Items, rtts) + sDetailList;

@@ -374,7 +374,7 @@ public class MbScenarioRepository : BOSet
 
         else
         {
-            MbChartRepository chartRepository = new MbChartRepository(this.currentConnState);
+            MbChartRepository chartRepository = new MbChartRepository(this.m_oConnState);
             chartRepository.JoinTrans(this);
 
             foreach(MbRange range in ranges)
@@ -484,7 +484,7 @@ public class MbScenarioRepository : BOSet
 
         int tbid, fldid;
         string fullName;
-        var tRepository = new WfTaskRepository(this.currentConnState);
+        var tRepository = new WfTaskRepository(this.m_oConnState);
         var wfts = tRepository.GetAll(rtId);
 
         //处理动作条
@@ -534,7 +534,7 @@ public class MbScenarioRepository : BOSet
         var mbTasks = node.SelectSingleNode("MbTasks");
         if (mbTasks != null)
         {
-            var scenarioLink = new MbScenarioLinkRepository(this.currentConnState);
+            var scenarioLink = new MbScenarioLinkRepository(this.m_oConnState);
             foreach (XmlElement t in mbTasks.ChildNodes)
             {
                 if(wfts.Exists(w=>w.TaskName==t.InnerText))
@@ -557,7 +557,7 @@ public class MbScenarioRepository : BOSet
         {
             XmlElement mbPageNode = (XmlElement)node.SelectSingleNode("MbPages");
 
-            MbPageRepository pageRepository = new MbPageRepository(this.currentConnState);
+            MbPageRepository pageRepository = new MbPageRepository(this.m_oConnState);
             if (!pageRepository.FromXml(mbPageNode, x.ScenarioId, rtts))
             {
                 this.SetErr(pageRepository.ErrInfo);
@@ -569,7 +569,7 @@ public class MbScenarioRepository : BOSet
             //处理片区
             XmlElement mbRangeNode = (XmlElement)node.SelectSingleNode("MbRanges");
 
-            MbRangeRepository rangeRepository = new MbRangeRepository(this.currentConnState);
+            MbRangeRepository rangeRepository = new MbRangeRepository(this.m_oConnState);
             if (!rangeRepository.FromXml(mbRangeNode, 0, rtts, x.ScenarioId))
             {
                 this.SetErr(rangeRepository.ErrInfo);
@@ -579,7 +579,7 @@ public class MbScenarioRepository : BOSet
             //处理情形-》页面
             XmlElement mbPageNode = (XmlElement)node.SelectSingleNode("MbPages");
 
-            MbPageRepository pageRepository = new MbPageRepository(this.currentConnState);
+            MbPageRepository pageRepository = new MbPageRepository(this.m_oConnState);
             if (!pageRepository.FromXml(mbPageNode, x.ScenarioId, rtts))
             {
                 this.SetErr(pageRepository.ErrInfo);
@@ -603,7 +603,7 @@ public class MbScenarioRepository : BOSet
 
         try
         {
-            var tRepository = new WfTaskRepository(this.currentConnState);
+            var tRepository = new WfTaskRepository(this.m_oConnState);
             var wfts = tRepository.GetAll(fs.LinkId);
 
             System.Xml.XmlDocument xml = new XmlDocument();
@@ -700,15 +700,15 @@ public class MbScenarioRepository : BOSet
         }
 
         //页面
-        MbPageRepository pageRepository = new MbPageRepository(this.currentConnState);
-        string pString = pageRepository.ToXML(x, rtts);
+        MbPageRepository pageRepository = new MbPageRepository(this.m_oConnState);
+        string pString = pageRepository.ToXml(x, rtts);
 
         // Range XML is emitted only when there are no pages and the show type is normal.
         if(string.IsNullOrEmpty(pString) && x.ShowType==Enum_ScenarioShowType.normal)
         {
             //处理片区
-            MbRangeRepository rangeRepository = new MbRangeRepository(this.currentConnState);
-            pString = rangeRepository.ToXml(x.ScenarioId, rtts);
+            MbRangeRepository rangeRepository = new MbRangeRepository(this.m_oConnState);
+            pString = rangeRepository._ToXml(x.ScenarioId, rtts);
         }
 
         // Child XML is appended as raw markup, so pString must be well-formed fragments.

@@ -567,7 +567,7 @@ public class ESStd2dBarCode : StdBase
     private const string ExportImgDir = "img";
     private const string ExportStdDir = "std";
 
-    internal int Reserved;
+    internal int PartIdSeed;
 
     /// <summary>
     /// The setter discards the assigned value, so this type always reports std2dBarcode.

@@ -285,7 +285,7 @@ namespace n
             // The rows are ordered by OrdNum, so the returned list follows display order. On
             // failure the error is recorded and the method returns null. If no rows match, it
             // returns an empty list instead.
-            if (!MainTable.GetList(ListFlag: false, OrderBy: "OrdNum"))
+            if (!MainTable.GetList(orderBy: "OrdNum"))
             {
                 SetErr(MainTable.ErrInfo);
                 return null;
@@ -527,7 +527,7 @@ namespace n
             MainTable.SetFilter("ListId", listId);
             // The rows are ordered by OrdNum. If loading fails, this returns null and is different
             // from an empty list when no rows match.
-            if (!MainTable.GetList(ListFlag: false, OrderBy: "OrdNum"))
+            if (!MainTable.GetList(orderBy: "OrdNum"))
                 return null;
 
             // 将m_oTableSet.DataBulk表中的纪录读到集合中

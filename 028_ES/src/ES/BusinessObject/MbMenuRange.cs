@@ -53,7 +53,7 @@ namespace ES.BusinessObject
         {
             this.MainTable.SetTableName("ES_MbMenuRange");
             // MRId values come from the SysIdMenuRangeId sequence, the same one _Add draws from.
-            this.MainTable.AddField("MRId", ESDataTypes.eInteger, isId: true, fldSysId: CESEnum_SysId.SysIdMenuRangeId);
+            this.MainTable.AddField("MRId", ESDataTypes.eInteger, isPk: true, sysIdName: CESEnum_SysId.SysIdMenuRangeId);
             this.MainTable.AddField("MenuId", ESDataTypes.eInteger);
             this.MainTable.AddField("RangeType", ESDataTypes.eInteger);
             this.MainTable.AddField("OrdNum", ESDataTypes.eInteger);

@@ -17,7 +17,7 @@ namespace ES.BusinessObject
         {
             base.Init_();
             #region ES_MbMenu表
-            AddSubTable("ES_MbMenu", rela: BOSet.Enum_RelaType.One2One);
+            AddSubTable("ES_MbMenu", relaType: BOSet.Enum_RelaType.One2One);
             AddFldInSub("ES_MbMenu", "MenuId", ESDataTypes.eInteger, "", "", 0, true);  //菜单Id
             AddFldInSub("ES_MbMenu", "MenuName", ESDataTypes.eString);  //菜单名称
             AddFldInSub("ES_MbMenu", "Icon", ESDataTypes.eString);
@@ -64,7 +64,7 @@ namespace ES.BusinessObject
             var tbmenu = this.SubTable("ES_MbMenu");
             ret.MenuId = tbmenu.GetFldValue<int>("MenuId", index, false);
             // Keeps the id as loaded; _SetBO passes it next to MenuId when writing.
-            ret.bakMenuId = ret.MenuId;
+            ret._menuId = ret.MenuId;
             ret.ExistsInDB = true;
             ret.MenuName = tbmenu.GetFldValue<string>("MenuName", index, false);
             ret.Icon = tbmenu.GetFldValue<string>("Icon", index, false);
@@ -90,7 +90,7 @@ namespace ES.BusinessObject
             this._SetBO0(ref main, withAcl, withObjProp);//设置默认信息
             var tbmenu = this.SubTable("ES_MbMenu");
 
-            tbmenu.SetFldValue("MenuId", x.MenuId, x.bakMenuId, index);
+            tbmenu.SetFldValue("MenuId", x.MenuId, x._menuId, index);
             tbmenu.SetFldValue("MenuName", x.MenuName, index);
             tbmenu.SetFldValue("Icon", x.Icon, index);
             tbmenu.SetFldValue("Valid", x.Valid ? 1 : 0, index);

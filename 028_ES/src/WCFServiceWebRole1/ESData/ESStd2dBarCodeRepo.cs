@@ -122,7 +122,7 @@ namespace WCFServiceWebRole1.ESData
             if (!string.IsNullOrEmpty(oStd2BarCode.LogoName))
             {
                 // The logo is read only when a logo file name is stored. Its source value becomes
-                // LogoPath, meaning the image location under ImageTempPath.
+                // LogoPath, meaning the image location under SourceFilePath.
                 string logo = MainTable.GetFldSource("LogoImgData", iRowNo).ToString();
                 if (!string.IsNullOrEmpty(logo))
                 {
@@ -320,7 +320,7 @@ namespace WCFServiceWebRole1.ESData
                 // AfterSave runs only once the commit has succeeded.
                 if (bSaveMain)
                 {
-                    oStd.AfterSave();
+                    oStd.__n280381b4c8703632d91e387f();
                 }
                 return bSaveMain;
             }
@@ -363,13 +363,13 @@ namespace WCFServiceWebRole1.ESData
             MainTable.SetFilter("StdId", id);
 
             // Images are unpacked into the working directory, so it must exist before it is set as
-            // ImageTempPath.
+            // SourceFilePath.
             string unZipPath = DBHelper.GetKKWkDir(m_oConnState, "");
             if (!string.IsNullOrEmpty(unZipPath))
             {
                 if (!System.IO.Directory.Exists(unZipPath))
                     System.IO.Directory.CreateDirectory(unZipPath);
-                MainTable.ImageTempPath = unZipPath;
+                MainTable.SourceFilePath = unZipPath;
             }
 
             if (!GetOne(false, "", "", true)) return null;
@@ -391,7 +391,7 @@ namespace WCFServiceWebRole1.ESData
             {
                 if (!System.IO.Directory.Exists(unZipPath))
                     System.IO.Directory.CreateDirectory(unZipPath);
-                MainTable.ImageTempPath = unZipPath;
+                MainTable.SourceFilePath = unZipPath;
             }
 
             bool bRet = GetOne(false, "", "", true);
@@ -497,7 +497,7 @@ namespace WCFServiceWebRole1.ESData
             {
                 ESStdClassRepo oClassRepo = new ESStdClassRepo();
                 oClassRepo.Connect(m_oConnState);
-                oStd.ClassId = oClassRepo.GetClassIdOfOnePath(oStd.ClassFullName, CESEnum_StdType.std2dBarcode);
+                oStd.ClassId = oClassRepo.GetIdByFullName(oStd.ClassFullName, CESEnum_StdType.std2dBarcode);
             }
 
             oStd.PureBarcode = Pubfunc.getNodeAttr(oEl, "PureBarcode", 0) == 1;
@@ -551,7 +551,7 @@ namespace WCFServiceWebRole1.ESData
                 {
                     if (!System.IO.Directory.Exists(unZipPath))
                         System.IO.Directory.CreateDirectory(unZipPath);
-                    MainTable.ImageTempPath = unZipPath;
+                    MainTable.SourceFilePath = unZipPath;
                 }
 
                 // The first query loads only templates that others may edit.
