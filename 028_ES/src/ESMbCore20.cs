@@ -269,7 +269,7 @@ public class ESMbCore20 : BOSet
 
                     // 排序字段
                     int sysFldNum = 0;
-                    orderExp = rttab.cra("dt" + rttab.Id, ref fldForSel, ref sysFldNum);
+                    orderExp = rttab.GetSQLOrderBy("dt" + rttab.Id, ref fldForSel, ref sysFldNum);
                     rsSysFldNum = rsSysFldNum + sysFldNum;
                     if (!string.IsNullOrEmpty(orderExp))
                     {
@@ -522,7 +522,7 @@ public class ESMbCore20 : BOSet
                         ref refMainForSel, 
                         ref fldForSel, ref hintForSel);
                 }
-                else if (si.ShowType == Enum_MbInventoryItemShowType.ExistsInTabs)
+                else if (si.ShowType == Enum_MbInventoryItemAdvShowType.isField)
                 {
                     ProcAdvMbItem(si.TabId, si.FldId, filter, isWiist, rttabs,
                         ref fldForSel, ref hintForSel, ref refNamesForSel, ref wFldForSel, ref wiFldForSel, ref fldIdsForSel,

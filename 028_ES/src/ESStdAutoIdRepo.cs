@@ -760,7 +760,7 @@ public class ESStdAutoIdRepo : BOSet
         string serverNo="";
         // On a synchronised database acting as subscriber, the subscriber's server number goes in
         // front of every new id. ES_IdUsed.Prefix still stores the prefix without it.
-        if(DBHelper.IsSyncDb(this.dba)){
+        if(DBHelper.IsUseSync(this.dba)){
             serverNo=this.getSubStribedId();
         }
         
@@ -1328,7 +1328,7 @@ public class ESStdAutoIdRepo : BOSet
             tblRepo.Connect(m_oConnState, "", "");
 
             //获得字段所在的表
-            BOTable rst = tblRepo.GetStdFldTable(0, rtfId);
+            BOTable rst = tblRepo.MakeTabTable(0, rtfId);
             if (rst == null)
             {
                 this.SetErr(tblRepo.ErrInfo);

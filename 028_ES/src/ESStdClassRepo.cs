@@ -43,11 +43,11 @@ public class ESStdClassRepo : BOSet
         // Old copies of the key fields (ClassId, SuperId, ClassName) are kept so _SetBO can pass
         // both the new and the old value to SetFldValue.
         bo.Id = this.MainTable.GetFldValue<int>("ClassId", rowNo);
-        bo.oldId = bo.Id;
+        bo.IdOld = bo.Id;
         bo.SuperId = this.MainTable.GetFldValue<int>("SuperId", rowNo);
-        bo.oldSuperId = bo.SuperId;
+        bo.SuperId_0 = bo.SuperId;
         bo.Name = this.MainTable.GetFldValue<string>("ClassName", rowNo);
-        bo.oldName = bo.Name;
+        bo.Name_0 = bo.Name;
         bo.FullName = this.MainTable.GetFldValue<string>("FullName", rowNo);
         bo.OrdNum = this.MainTable.GetFldValue<int>("OrdNum", rowNo);
         bo.Path = this.MainTable.GetFldValue<string>("Path", rowNo);
@@ -63,9 +63,9 @@ public class ESStdClassRepo : BOSet
     {
         int rowNo = 0;
 
-        this.MainTable.SetFldValue("ClassId", bo.Id, bo.oldId, rowNo);
-        this.MainTable.SetFldValue("SuperId", bo.SuperId, bo.oldSuperId, rowNo);
-        this.MainTable.SetFldValue("ClassName", bo.Name, bo.oldName, rowNo);
+        this.MainTable.SetFldValue("ClassId", bo.Id, bo.IdOld, rowNo);
+        this.MainTable.SetFldValue("SuperId", bo.SuperId, bo.SuperId_0, rowNo);
+        this.MainTable.SetFldValue("ClassName", bo.Name, bo.Name_0, rowNo);
         this.MainTable.SetFldValue("FullName", bo.FullName, rowNo);
         this.MainTable.SetFldValue("OrdNum", bo.OrdNum, rowNo);
         this.MainTable.SetFldValue("Path", bo.Path, rowNo);
@@ -124,7 +124,7 @@ public class ESStdClassRepo : BOSet
             // The item is marked as stored only after a successful commit.
             if (iok)
             {
-                bo.__n280381b4c8703632d91e387f();
+                bo.RefreshIdOld();
             }
             return iok;
         }
@@ -157,9 +157,9 @@ public class ESStdClassRepo : BOSet
             sql = "call ES_p_AdjustStdClassPath (?,?,?)";
         }
         cESParams cols = new cESParams();
-        this.DBHelper.SetCol(ref cols, "id", id, ESDataTypes.Long);
-        this.DBHelper.SetCol(ref cols, "splitChar", ",", ESDataTypes.String);
-        this.DBHelper.SetCol(ref cols, "StdType", (int)stdType, ESDataTypes.Long);
+        DBHelper.SetCol(ref cols, "id", id, ESDataTypes.Long);
+        DBHelper.SetCol(ref cols, "splitChar", ",", ESDataTypes.String);
+        DBHelper.SetCol(ref cols, "StdType", (int)stdType, ESDataTypes.Long);
         this.m_oDba.ExecSql(ref sql, cols);
     }
 
@@ -190,7 +190,7 @@ public class ESStdClassRepo : BOSet
             bool iok = CommitTrans(ref beginTrans );
             if (iok)
             {
-                bo.__n280381b4c8703632d91e387f();
+                bo.RefreshIdOld();
             }
             return iok;
         }

@@ -44,7 +44,7 @@ namespace CLESBIEngine_x64
 			m_sLocalDbKey = string.IsNullOrEmpty(localDbKey) ? st.db : localDbKey;
 			MainTable.Connect(m_oDba);
 			
-			foreach (BOTable t in m_oSubTables.Values)
+			foreach (BOTable t in m_SubTables.Values)
 			{
 				t.Connect(m_oDba);
 			}
@@ -1842,7 +1842,7 @@ namespace CLESBIEngine_x64
 			int classId = 0;
 			if (!string.IsNullOrEmpty(dataBoard.ClassFullName))
 			{
-				classId = classRepo.dat(dataBoard.ClassFullName);
+				classId = classRepo.GetClassIdByFullName(dataBoard.ClassFullName);
 				dataBoard.ClassId = classId;
 			}
 
@@ -2402,7 +2402,7 @@ namespace CLESBIEngine_x64
 				int classId = 0;
 				if (!string.IsNullOrEmpty(item.ClassFullName))
 				{
-					classId = classRepo.dat(item.ClassFullName);
+					classId = classRepo.GetClassIdByFullName(item.ClassFullName);
 					item.ClassId = classId;
 				}
 

@@ -982,7 +982,7 @@ namespace ClESDataWs
                 }
                 //过滤条件只有or
                 string opLook = " or ";
-                cond_1 = SqlHelper.GetCondItemSql(item, ref m_oParams,
+                cond_1 = SqlHelper.Cond2WhereExpr(item, ref m_oParams,
                     opLook, tmToday, st.dbmsType);
                 // The item's brackets are kept as given, so conditions can be grouped.
                 condItem += item.LeftBracket;

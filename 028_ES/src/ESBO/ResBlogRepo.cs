@@ -36,7 +36,7 @@ namespace ESBO {
         private ResBlog GetObjectFromTable_(int rowIndex = 0) {
             ResBlog b = new ResBlog();
             b.ResId = MainTable.GetFldValue<int>("ResId", rowIndex);
-            b.MResId = b.ResId;
+            b._ResId_0 = b.ResId;
             b.ExistsInDB = true;
             b.Kind = MainTable.GetFldValue<string>("Kind", rowIndex);
             b.Title = MainTable.GetFldValue<string>("Title", rowIndex);
@@ -62,7 +62,7 @@ namespace ESBO {
         private void SetValuesToTable_(ResBlog f, string imgDataUrl = "", int rowIdx = 0) {
             // MResId goes with ResId so an update can address the row by the key it was loaded
             // with.
-            MainTable.SetFldValue("ResId", f.ResId, f.MResId, rowIdx);
+            MainTable.SetFldValue("ResId", f.ResId, f._ResId_0, rowIdx);
             MainTable.SetFldValue("Kind", f.Kind, rowIdx, false);
             MainTable.SetFldValue("Title", f.Title, rowIdx, false);
             MainTable.SetFldValue("SubTitle", f.SubTitle, rowIdx, false);
@@ -146,7 +146,7 @@ namespace ESBO {
             f.ResId = DBHelper.GetSysId(m_oConnState, CESEnum_SysId.SysIdResId, 1);
             SetValuesToTable_(f);
             if (!Add()) { ThrowError(ErrInfo); }
-            f.MResId = f.ResId;
+            f._ResId_0 = f.ResId;
         }
 
         private void UpdateFolderDb(ResBlog f) {

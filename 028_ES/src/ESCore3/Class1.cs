@@ -231,7 +231,7 @@ namespace ESCore3
 
             // Old values are refreshed only after a successful insert, so the next rename check
             // compares against the saved name.
-            tmpRmd.SaveOld();
+            tmpRmd.__n280381b4c8703632d91e387f();
         }
         private void Modify(cTmpRmd tmpRmd)
         {
@@ -635,6 +635,8 @@ namespace ESCore3
     {
         private XmlDocument m_oXmlDoc = new XmlDocument();
         private XmlElement m_AgentUsers;
+        internal XmlElement ruleArea => m_AgentUsers;
+        internal int ruleCount => m_AgentUsers.ChildNodes.Count;
         public int Id;
         public int ClientID;
         internal int OldClientID;

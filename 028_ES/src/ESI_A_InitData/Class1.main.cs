@@ -801,7 +801,7 @@ using ESCore;
 								}
 							}
 							bool flag63 = this.CommitTrans(ref flag);
-							if (this.yv != CESEnum_IMesop.esimeNone)
+							if (this.yv != CESEnum_IMesop.esopNone)
 							{
 								cIMA.SendMsgNotify(this.st, this.yv);
 							}
