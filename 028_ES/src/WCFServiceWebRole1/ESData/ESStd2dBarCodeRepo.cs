@@ -11,7 +11,7 @@ namespace WCFServiceWebRole1.ESData
 
 
         PubRepo m_oPub = new PubRepo();
-        ESDataRepo m_oSub = new ESDataRepo();
+        ESDataRef m_oSub = new ESDataRef();
 
         protected override void Init_()
         {
@@ -308,7 +308,7 @@ namespace WCFServiceWebRole1.ESData
                     // On update, data references are refreshed through m_oSub, which shares this
                     // connection's transaction (see Connect). A failure returns before
                     // CommitTrans, so the update is never committed.
-                    if (!m_oSub.RefreshDataRef(Enum_DataRef_RefType.eRefInFillStd, oStd.Id.ToString()))
+                    if (!m_oSub.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, oStd.Id.ToString()))
                     {
                         SetErr(m_oSub.ErrInfo);
                         return false;
