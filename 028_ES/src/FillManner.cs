@@ -93,7 +93,7 @@ public class ESRuleNewC_FillManner : BOList<CESType_URuleFillRt>
         descb_ = desc0;
     }
 
-    internal void atn(string replaceDtName="", string replaceFldNames="")
+    internal void _replaceNameInfo(string replaceDtName="", string replaceFldNames="")
     {
         // With nothing to replace, the expressions and the cached text are left as they are.
         if(string.IsNullOrEmpty(replaceDtName) && string.IsNullOrEmpty(replaceFldNames))
@@ -121,7 +121,7 @@ public class ESRuleNewC_FillManner : BOList<CESType_URuleFillRt>
     /// <summary>
     /// Writes each entry by name; RtfIdDest, RttId and Style are not written.
     /// </summary>
-    internal System.Xml.XmlElement ato(XmlDocument doc)
+    internal System.Xml.XmlElement _exportInXmlStruct(XmlDocument doc)
     {
 
         XmlElement ManNode = doc.CreateElement("Manners");

@@ -585,7 +585,7 @@ namespace WCFServiceWebRole1.ESData
             }
         }
 
-        internal ESStd2dBarCodes GetList(string ids)
+        internal ESStd2dBarCodes GetByIds(string ids)
         {
             ClearValuesAndFilter();
             ESStd2dBarCodes oList2dBarCode = new ESStd2dBarCodes();
