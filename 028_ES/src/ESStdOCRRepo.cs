@@ -9,7 +9,7 @@ public class ESStdOCRRepo : BOSet
 {
 	//OCR中用到的表格
 	ESSubStdBaseRepo m_ParamRepo = new ESSubStdBaseRepo();
-	ESIdxMgrRepo m_IdxRepo = new ESIdxMgrRepo();
+	ESDBIndexRepo m_IdxRepo = new ESDBIndexRepo();
 	/// <summary>
 	/// OCRRepo
 	/// </summary>

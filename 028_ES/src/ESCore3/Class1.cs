@@ -635,8 +635,6 @@ namespace ESCore3
     {
         private XmlDocument m_oXmlDoc = new XmlDocument();
         private XmlElement m_AgentUsers;
-        internal XmlElement ruleArea => m_AgentUsers;
-        internal int ruleCount => m_AgentUsers.ChildNodes.Count;
         public int Id;
         public int ClientID;
         internal int OldClientID;
@@ -706,7 +704,7 @@ namespace ESCore3
             }
         }
 
-        internal void AddAgentDetail(int agenUserId, int agentRightLevel, string tempIds)
+        internal void addRange(int agenUserId, int agentRightLevel, string tempIds)
         {
             if (this.m_AgentUsers == null)
             {
@@ -720,7 +718,7 @@ namespace ESCore3
             this.m_AgentUsers.AppendChild(detail);
         }
 
-        internal int AttachCount
+        internal int ruleCount
         {
             get
             {
@@ -734,12 +732,12 @@ namespace ESCore3
                 return this.m_AgentUsers.ChildNodes.Count;
             }
         }
-        internal XmlElement _xmlNode
+        internal XmlElement ruleArea
         {
             get
             {
                 // This returns the live element, so changes made through it show up in AgentUsers
-                // and AttachCount.
+                // and ruleCount.
                 return this.m_AgentUsers;
             }
         }

@@ -744,7 +744,7 @@ using ESCore;
 								a_rs.MoveNext();
 							}
 						}
-						this.aba(attribute, this.st.loginInfo.userId, num, false);
+						this.InitLockAndHiddenInf(attribute, this.st.loginInfo.userId, num, false);
 						this.zn = new cTmpRepo();
 						this.zn.JoinTrans(this);
 						this.zm = this.zn.GetOne_Local(eSRtTable.RtId, this.m_sLocalDbKey);
@@ -872,7 +872,7 @@ using ESCore;
 			this.yn.dgs();
 			this.ym.afi = rtId;
 			this.abf();
-			this.yq = this.abx(rtId);
+			this.yq = this.GetRtTables(rtId);
 			string[] array = wiIds.Split(new char[]
 			{
 				','
@@ -910,7 +910,7 @@ using ESCore;
 				Pubfunc.f_appItemToList(saveResult.newNormalWiIds, ref wiIds, ",", false);
 				Pubfunc.f_appItemToList(saveResult.ReSaveRcIds, ref ruleNewCaseRcIds, ",", false);
 			}
-			this.ade(this.yr);
+			this.PackDeletedRules(this.yr);
 			// Data-writer work items are committed only when workflow rights were checked.
 			bool flag3 = !skipCheckWorkFlowRights && !this.CommitDataWriterWorkItems(ref wiIds, false, false, null);
 			if (flag3)

@@ -10,7 +10,7 @@ namespace WCFServiceWebRole1.ESData
         #region ■■■ Constructor
 
 
-        PubRepo m_oPub = new PubRepo();
+        ESDataRef m_oPub = new ESDataRef();
         ESDataRef m_oSub = new ESDataRef();
 
         protected override void Init_()
