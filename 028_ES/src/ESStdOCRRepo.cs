@@ -8,7 +8,7 @@ using CLDBCommon;
 public class ESStdOCRRepo : BOSet
 {
 	//OCR中用到的表格
-	ESSubStdBaseRepo m_ParamRepo = new ESSubStdBaseRepo();
+	ESFillStdRepo m_ParamRepo = new ESFillStdRepo();
 	ESDBIndexRepo m_IdxRepo = new ESDBIndexRepo();
 	/// <summary>
 	/// OCRRepo
