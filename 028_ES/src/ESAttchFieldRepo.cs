@@ -448,7 +448,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             }
             if (CommitTrans(ref fromOut))
             {
-                x.__setIsNewFalseAndExistsInDBTrue_();
+                x.__n280381b4c8703632d91e387f();
                 return true;
             }
             return false;
@@ -667,7 +667,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
         {
             BeginTrans(ref fromOut);
             ESType_RuleRelation rrela = new ESType_RuleRelation();
-            x.OpCondSpecLinkRt = x.FldLinks.FormatTRtLinkInfo(m_oConnState, x.RtId, x.Id, ref rrela);
+            x.OpCondSpecLinkRt = x.FldLinks.GetOpCondSpec(m_oConnState, x.RtId, x.Id, ref rrela);
             RefsMgr.JoinTrans(m_oDba);
             if (!RefsMgr.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), rrela.RelaRtts, rrela.RelaRtfs, rrela.RelaDataTables, rrela.RelaDataFields))
             {
@@ -780,7 +780,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             if (string.IsNullOrEmpty(resFld.DataFormat) && !string.IsNullOrEmpty(attchFld.DataFormat))
             {
                 resFld.DataFormat = attchFld.DataFormat;
-                rtFldRepo.UpdateFld(resFld, "DataFormat");
+                rtFldRepo.UpdateFields(resFld, "DataFormat");
             }
             if (resFld.LinkType == Enum_LinkType.enolink && attchFld.LinkType != Enum_LinkType.enolink)
             {

@@ -397,7 +397,7 @@ public class ESRtTableRepo : BOSet
 			y = GetBO_(i);
 			x.Add(y.Name,y, y.Id);
 		}
-		rtFieldRepo.GetAll(ref x, true, withVirtual);
+		rtFieldRepo.LoadFields(ref x, true, withVirtual);
 		return x;
 	}
 	public bool Add(ref ESRtTable x, bool createIt = false)
@@ -627,9 +627,9 @@ public class ESRtTableRepo : BOSet
 		try
 		{
 			// if used in LinkTable, deny
-			cESDataRef cdr = new cESDataRef();
+			ESDataRef cdr = new ESDataRef();
 			cdr.JoinTrans(m_oDba);
-			if (!cdr.CheckSingleIdRefed(Enum_DataRef_ObjType.eObjIsDT, x.DtId.ToString(), true, true))
+			if (!cdr.CanDelete_(ESCore3.Enum_DataRef_ObjType.eObjIsDT, x.DtId.ToString(), true, true))
 			{
 				SetErr(24134, new string[]{x.Name});
 				return false;
@@ -650,7 +650,7 @@ public class ESRtTableRepo : BOSet
 
 			ESDBIndexRepo dbIndex = new ESDBIndexRepo();
 			dbIndex.JoinTrans(m_oDba);
-			if (!dbIndex.DeleteByDtId(x.DtId))
+			if (!dbIndex.Delete(x.DtId))
 			{
 				SetErr(dbIndex.ErrInfo);
 				return false;
@@ -693,7 +693,7 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		ESRtTable x = GetBO_();
-		rtFieldRepo.GetAll(ref x);
+		rtFieldRepo.LoadFields(ref x);
 		return x;
 	}
 	internal ESRtTable GetBO_onRtIdRttName(string rtId, string rttName)
@@ -711,7 +711,7 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		ESRtTable tb = GetBO_();
-		rtFieldRepo.GetAll(ref tb);
+		rtFieldRepo.LoadFields(ref tb);
 		return tb;
 	}
 	internal ESRtTable GetRttOnName(string rttName, string unequalToRtId = "")
@@ -731,7 +731,7 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		ESRtTable tb = GetBO_();
-		rtFieldRepo.GetAll(ref tb);
+		rtFieldRepo.LoadFields(ref tb);
 		return tb;
 	}
 	internal string MapNames(int dtId)
@@ -769,7 +769,7 @@ public class ESRtTableRepo : BOSet
 		if (joinRepCaseTb)
 		{
 			fromClause += " inner {0} join ES_RepCase rep on {1}.ExcelServerRcId=rep.RcId";
-			fromClause = string.Format(fromClause, rttCur.JoinHint, rttCur.RefName);
+			fromClause = string.Format(fromClause, rttCur.JoinTypeStr, rttCur.RefName);
 			whereClause += " and rep.State=1";
 		}
 		if (!string.IsNullOrEmpty(orderFldName))
@@ -780,7 +780,7 @@ public class ESRtTableRepo : BOSet
 		}
 		if (!string.IsNullOrEmpty(conditionStr))
 		{
-			CESType_DataFilterCond cond = rttCur.GetDataFilterCond(conditionStr);
+			CESType_DataFilterCond cond = rttCur.GetConfigFilter(conditionStr);
 			string filterClause = RulePubFunc.Filter2WhereClause(m_oDba, cond);
 			if(!string.IsNullOrEmpty(filterClause))
 			{
@@ -919,7 +919,7 @@ public class ESRtTableRepo : BOSet
 							fld.OrdType = CESEnum_OrdType.eOrderByNone;
 							fld.GrpNo = 0;
 							fld.GrpSortFlds = "";
-							rtFieldRepo.UpdateOrdGrp(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
+							rtFieldRepo.UpdateFields(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
 						}
 					}
 					if (!rtFieldRepo.Save(ref fld,baseNoChg,x.Created))
@@ -994,7 +994,7 @@ public class ESRtTableRepo : BOSet
 							fld.OrdType = CESEnum_OrdType.eOrderByNone;
 							fld.GrpNo = 0;
 							fld.GrpSortFlds = "";
-							rtFieldRepo.UpdateOrdGrp(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
+							rtFieldRepo.UpdateFields(fld, "OrdNo,OrdType,GrpNo,GrpSortFlds");
 						}
 					}
 					if (!rtFieldRepo.Save(ref fld, baseNoChg, x.Created))
@@ -1179,9 +1179,9 @@ public class ESRtTableRepo : BOSet
 	}
 	private void SetupTrackTable(string dtId)
 	{
-		cESDataRef cercdr = new cESDataRef();
+		ESDataRef cercdr = new ESDataRef();
 		cercdr.Connect(m_oConnState);
-		cRuleDataRefs actTables = cercdr.GetRefs(Enum_DataRef_RefType.eRefInRuleExp, dtId, "", "", "");
+		ESDataRefList actTables = cercdr._GetRefList(Enum_DataRef_RefType.eRefInRuleExp, dtId, "", "", "");
 		if (actTables == null)
 		{
 			ThrowError(cercdr.ErrInfo);
@@ -1191,28 +1191,28 @@ public class ESRtTableRepo : BOSet
 			return;
 		}
 		string actIds = "";
-		foreach (cRuleDataRef actData in actTables)
+		foreach (ESDataRefItem actData in actTables)
 		{
-			Pubfunc.f_appItemToList(actData.RefObjId, ref actIds, ",");
+			Pubfunc.f_appItemToList(actData.RefId, ref actIds, ",");
 		}
 		cRuleDelCaseRepo actRepo = new cRuleDelCaseRepo();
 		actRepo.Connect(m_oConnState);
-		if (!actRepo.DeleteGt(actIds, "", ""))
+		if (!actRepo.RefreshSpec_(actIds, "", ""))
 		{
 			ThrowError(actRepo.ErrInfo);
 		}
 		cRuleDelDetailRepo ardRepo = new cRuleDelDetailRepo();
 		ardRepo.Connect(m_oConnState);
-		if (!ardRepo.DeleteGd(actIds, "", ""))
+		if (!ardRepo.RefreshSpec_(actIds, "", ""))
 		{
 			ThrowError(ardRepo.ErrInfo);
 		}
 	}
 	public bool Delete(ESRtTable x)
 	{
-		cESDataRef cercdr = new cESDataRef();
+		ESDataRef cercdr = new ESDataRef();
 		cercdr.JoinTrans(m_oDba);
-		if (!cercdr.CheckSingleIdRefed(Enum_DataRef_ObjType.eObjIsRT, x.Id.ToString(), true, false))
+		if (!cercdr.CanDelete_(ESCore3.Enum_DataRef_ObjType.eObjIsRT, x.Id.ToString(), true, false))
 		{
 			SetErr(24103, new string[]{ x.Name });
 			return false;
@@ -1392,7 +1392,7 @@ public class ESRtTableRepo : BOSet
 				}
 			}
 			BeginTrans(ref inTrans);
-			rtFieldRepo.UpdateOrdGrp(t.Fields, "OrdNo,OrdType");
+			rtFieldRepo.UpdateFields(t.Fields, "OrdNo,OrdType");
 			MainTable.ClearValuesAndFilter();
 			MainTable.SetFilter("RttId", t.Id);
 			MainTable.SetFldValue("RttId", t.Id, t.Id, 0, null, Enum_FldValueState.normal, true, false);
@@ -1449,7 +1449,7 @@ public class ESRtTableRepo : BOSet
 			MainTable.SetFldValue("RttId", t.Id, t.Id, 0, null, Enum_FldValueState.normal, true, false);
 			MainTable.SetFldValue("HasGrp", hasGrp ? 1 : 0);
 			MainTable.Update2DB(-1, "", "HasGrp");
-			rtFieldRepo.UpdateOrdGrp(t.Fields, "GrpNo,GrpOrdType,GrpSortFlds");
+			rtFieldRepo.UpdateFields(t.Fields, "GrpNo,GrpOrdType,GrpSortFlds");
 			// refresh related table
 			UpdateHasGrpInTmpTable_(t.RtId);
 			return CommitTrans(ref inTrans);
@@ -1848,7 +1848,7 @@ public class ESRtTableRepo : BOSet
 	}
 	internal void CopyToRcId_(ESRtTable t, string fromRcId, string toRcId, CLDBCommon.IDBAccessor dba)
 	{
-		string flds = t.GetFldList4InsertOrSelect(true);
+		string flds = t.GetSqlInsertFldNames(true);
 		string SQL = "";
 		CLDBCommon.cESParams parameters = new CLDBCommon.cESParams();
 		SQL = "insert into {0}({1},ExcelServerRtId,ExcelServerRcId,ExcelServerWiId,ExcelServerRn,ExcelServerCn) select {1},ExcelServerRtId,?,ExcelServerWiId,ExcelServerRn,ExcelServerCn from {0} where ExcelServerRcId=?";
@@ -1882,7 +1882,7 @@ public class ESRtTableRepo : BOSet
 					fld = t.Fields.Item(fldName);
 					if (fld != null)
 					{
-						rtFieldRepo.FromXmlNode_(node, ref fld, t.Name, doc, folder, ref fldErr,replaceDtName);
+						rtFieldRepo.ImportFromXml(node, ref fld, t.Name, doc, folder, ref fldErr,replaceDtName);
 						if (!string.IsNullOrEmpty(fld.NotNullCond.Cond))
 						{
 							Pubfunc.f_appItemToList(fld.Id.ToString(),ref picCondIds);
@@ -1920,8 +1920,8 @@ public class ESRtTableRepo : BOSet
 						bfld = new ESRtField();
 						bfld.RtId = t.RtId;
 						bwfFld = bfld;
-						rtFieldRepo.FromXmlNode1_(node, ref bwfFld, t.Name, doc);
-						if (bwfFld.LinkType != Enum_LinkType.eNoLink)
+						rtFieldRepo.ReadLinksFromXml(node, ref bwfFld, t.Name, doc);
+						if (bwfFld.LinkType != Enum_LinkType.enolink)
 						{
 							wa.LinkType = bwfFld.LinkType;
 							wa.FldLinks.AddRange(bwfFld.FldLinks);
@@ -2006,10 +2006,10 @@ public class ESRtTableRepo : BOSet
         x.StatisticType = (CESEnum_StatisticType)Pubfunc.getNodeAttr(tabNode, "StatisticType", 0);
         x.LabelColor = Pubfunc.getNodeAttr(tabNode, "LabelColor",-1);
         x.NotSaveEmptyVal = Pubfunc.getNodeAttr(tabNode, "NotSaveEmptyVal", 0) == 1;
-        x.DtProps.IsView = Pubfunc.getNodeAttr(tabNode, "IsView", 0) == 1;
-        x.DtProps.BuiltIn = Pubfunc.getNodeAttr(tabNode, "BuiltIn", 0) == 1;
-        x.DtProps.CanMap = Pubfunc.getNodeAttr(tabNode, "IfCanMap", 0) == 1;
-        x.DtProps.ReadOnly = Pubfunc.getNodeAttr(tabNode, "IfReadOnly", 0) == 1;
+        x.DT.IsView = Pubfunc.getNodeAttr(tabNode, "IsView", 0) == 1;
+        x.DT.BuiltIn = Pubfunc.getNodeAttr(tabNode, "BuiltIn", 0) == 1;
+        x.DT.CanMap = Pubfunc.getNodeAttr(tabNode, "IfCanMap", 0) == 1;
+        x.DT.ReadOnly = Pubfunc.getNodeAttr(tabNode, "IfReadOnly", 0) == 1;
         bool creTable = false;
         if (dtRenamed)
         {
@@ -2231,7 +2231,7 @@ public class ESRtTableRepo : BOSet
 			}
             if (withFlds)
             {
-                rtFieldRepo.GetAll(ref x, false, !filter.CreatedOnly);
+                rtFieldRepo.LoadFields(ref x, false, !filter.CreatedOnly);
             }
             if (getMoreInfo2Export || getAttchFlds)
             {
@@ -2418,7 +2418,7 @@ public class ESRtTableRepo : BOSet
 	{
 		// create the temp table
 		BOTable tb = new BOTable();
-		tb = t.makeRttSql_(0);
+		tb = t.GetBOTableForCross(0);
 		tb.Connect(dba);
 		if (!tb.Create(true, -1))
 		{
@@ -2435,7 +2435,7 @@ public class ESRtTableRepo : BOSet
 		SQL = string.Format(stuffIdxSql, tb.TableName, "kk,rn,mark,cn");
 		dba.ExecSql(ref SQL, parameters);
 
-		BOTable rb = t.makeRttSql_(1);
+		BOTable rb = t.GetBOTableForCross(1);
 		rb.Connect(dba);
 		if (!rb.Create(true, -1))
 		{
@@ -2444,7 +2444,7 @@ public class ESRtTableRepo : BOSet
 		SQL = string.Format(stuffIdxSql, rb.TableName, "kk,rn,mark,rn0");
 		dba.ExecSql(ref SQL, parameters);
 
-		BOTable cb = t.makeRttSql_(2);
+		BOTable cb = t.GetBOTableForCross(2);
 		cb.Connect(dba);
 		if (!cb.Create(true, -1))
 		{
@@ -2521,7 +2521,7 @@ public class ESRtTableRepo : BOSet
 			string sessionId = "S" + st.loginInfo.sesId;
 			// create the temp table
 			BOTable tb = new BOTable();
-			tb = x.MakeSessionTable_(0, sessionId);
+			tb = x.GetBOTableForCross(0, sessionId);
 			tb.JoinTrans(m_oDba);
 			if (!tb.Create(true, -1))
 			{
@@ -2534,7 +2534,7 @@ public class ESRtTableRepo : BOSet
 			m_oDba.ExecSql(ref SQL);
 
 			BOTable rb = new BOTable();
-			rb = x.MakeSessionTable_(1,sessionId);
+			rb = x.GetBOTableForCross(1,sessionId);
 			rb.JoinTrans(m_oDba);
 			if (!rb.Create(true, -1))
 			{
@@ -2544,7 +2544,7 @@ public class ESRtTableRepo : BOSet
 			m_oDba.ExecSql(ref SQL);
 
 			BOTable cb = new BOTable();
-			cb = x.MakeSessionTable_(2,sessionId);
+			cb = x.GetBOTableForCross(2,sessionId);
 			cb.JoinTrans(m_oDba);
 			if (!cb.Create(true, -1))
 			{
@@ -2677,7 +2677,7 @@ public class ESRtTableRepo : BOSet
 			string sessionId = "S" + st.loginInfo.sesId;
 			// create the temp table
 			BOTable tb = new BOTable();
-			tb = x.makeSqlDetail(sessionId);
+			tb = x.GetEpRunTable(sessionId);
 			tb.JoinTrans(m_oDba);
 			if (!tb.Create(true, -1))
 			{
@@ -2812,7 +2812,7 @@ public class ESRtTableRepo : BOSet
         {
             dba0 = DBHelper.CreateDba2Local(m_sLocalDbKey);
         }
-        BOTable tab = tabParent.makeRttSql_();
+        BOTable tab = tabParent.GetBOTable();
         tab.Connect(dba0);
 		tab.SetFilter("kk", rcId, "=");
 		string fldList = "F" + rtfIds.Replace(",",",F");
@@ -2987,14 +2987,14 @@ public class ESRtTableRepo : BOSet
 		Dictionary<ESRtFldLinks, Enum_LinkType> _links = new Dictionary<ESRtFldLinks, Enum_LinkType>();
 		foreach (ESRtField fld in t.Fields)
 		{
-			if (fld.LinkType != Enum_LinkType.eNoLink)
+			if (fld.LinkType != Enum_LinkType.enolink)
 			{
 				_links.Add(fld.FldLinks, fld.LinkType);
 			}
 		}
 		foreach (ESAttchField fld in t.AttchFields)
 		{
-			if (fld.LinkType != Enum_LinkType.eNoLink)
+			if (fld.LinkType != Enum_LinkType.enolink)
 			{
 				_links.Add(fld.FldLinks, fld.LinkType);
 			}
@@ -3342,7 +3342,7 @@ public class ESRtTableRepo : BOSet
                             }
                         }
                     }
-                    if(fld.StdType==CESEnum_StdType.std2dBarcode && fld.FldStdList[0].LinkType != Enum_LinkType.eNoLink)
+                    if(fld.StdType==CESEnum_StdType.std2dBarcode && fld.FldStdList[0].LinkType != Enum_LinkType.enolink)
                     {
                         fotherTs = GetRtTablesOnRt(fld.FldStdList[0].LinkRtId);
                         foreach(ESRtFldStd_BindTo bdTo in fld.FldStdList[0].BindList)
@@ -3488,7 +3488,7 @@ public class ESRtTableRepo : BOSet
 		try
 		{
 			BeginTrans(ref inTrans);
-			BOTable repCaseTb = rtt.MakeCaseTable(m_oDba.DBMSType, "", true);
+			BOTable repCaseTb = rtt.GetExcuBOTable(m_oDba.DBMSType, "", true);
 			repCaseTb.JoinTrans(this);
 			repCaseTb.SetFilter("ExcelServerRcId", rcId,"=");
 			bool rowAlreadyExists = false;
@@ -3717,11 +3717,11 @@ public class ESRtTableRepo : BOSet
                 {
                     batchStart = 0;
                     fldList = "";
-                    tabUpdate = t.MakeCaseTable(m_oDba.DBMSType, "",true);
+                    tabUpdate = t.GetExcuBOTable(m_oDba.DBMSType, "",true);
                     tabUpdate.JoinTrans(this);
                     if (hasWf)
                     {
-                        wiTab = t.MakeCaseTable(m_oDba.DBMSType, "_wi", true);
+                        wiTab = t.GetExcuBOTable(m_oDba.DBMSType, "_wi", true);
                         wiTab.JoinTrans(this);
                     }
                     foreach (ESRtField f in t.Fields)
@@ -3822,7 +3822,7 @@ public class ESRtTableRepo : BOSet
 		try
 		{
 			BeginTrans(ref inTrans);
-			rtFieldRepo.UpdateAllRcData(t.Name, t.Fields, Enum_DataEncrypt_TriggerType.ByEncryptChange);
+			rtFieldRepo.EncryptFields(t.Name, t.Fields, Enum_DataEncrypt_TriggerType.ByEncryptChange);
 			done = CommitTrans(ref inTrans);
 			return done;
 		}

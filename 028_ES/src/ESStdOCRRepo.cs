@@ -8,8 +8,8 @@ using CLDBCommon;
 public class ESStdOCRRepo : BOSet
 {
 	//OCR中用到的表格
-	ESSubStdBaseRepo m_ParamRepo = new ESSubStdBaseRepo();
-	ESIdxMgrRepo m_IdxRepo = new ESIdxMgrRepo();
+	ESFillStdRepo m_ParamRepo = new ESFillStdRepo();
+	ESDBIndexRepo m_IdxRepo = new ESDBIndexRepo();
 	/// <summary>
 	/// OCRRepo
 	/// </summary>

@@ -587,7 +587,7 @@ public class ESSysSettingRepo : BOSet
             if (string.IsNullOrEmpty(pwdInDb) && string.IsNullOrEmpty(pwd)) return true;
 
             //解密的
-            pwdInDb = DBHelper.DecryptSM4(pwdInDb);
+            pwdInDb = DBHelper.DecryptSM4(pwdInDb, "");
 
             if ((md5 ? pwd.ToUpper() : DBHelper.SM3_Str(pwd)) != pwdInDb)
             {
@@ -618,7 +618,7 @@ public class ESSysSettingRepo : BOSet
 
             this.ClearValuesAndFilter();
             this.MainTable.SetFldValue("Id", 1, 1);
-            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd)));
+            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd), ""));
             bool b = this.MainTable.Update2DB(-1, "Id", "SysPwd");
             if (!b)
             {
@@ -650,7 +650,7 @@ public class ESSysSettingRepo : BOSet
             //校验数据库连接密码        
             ServerIni serverIni = new ServerIni();
             serverIni.Read((AppDomain.CurrentDomain.BaseDirectory + "server.ini"));
-            string pwd = serverIni.EncryPwd(dbPwd);            
+            string pwd = DBHelper.EncryptInner(dbPwd);            
             CLDBCommon.DBAgent agent = new CLDBCommon.DBAgent();
             bool connected = agent.CanConnect(serverIni.dbmsType, serverIni.dbServer, serverIni.dbPort, "ESSystem", serverIni.dbUid, pwd,true, serverIni.driverType, DBHelper.GetDBDriver(serverIni.dbmsType), "", "", serverIni.entryDb);
             if (!connected)
@@ -664,7 +664,7 @@ public class ESSysSettingRepo : BOSet
 
             this.ClearValuesAndFilter();
             this.MainTable.SetFldValue("Id", 1, 1);
-            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd)));
+            this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd), ""));
             bool b = this.MainTable.Update2DB(-1, "Id", "SysPwd");
             if (!b)
             {

@@ -19,7 +19,7 @@ public partial class ESUserRepo : BOSet
             {
                 throw new ESProgException(t.ErrDescription);
             }
-            this.FillRecentOpen(ref u, 0);
+            this.getRecentDgnTmps(ref u, 0);
 
             // 最近新建
             t = SubTable("ES_v_RecentNewCase");
@@ -29,7 +29,7 @@ public partial class ESUserRepo : BOSet
             {
                 throw new ESProgException(t.ErrDescription);
             }
-            this.FillRecentNew(ref u, 0);
+            this.getRecentFillTmps(ref u, 0);
 
             // bar
             t = SubTable("ES_NewRepBar");
@@ -39,7 +39,7 @@ public partial class ESUserRepo : BOSet
             {
                 throw new ESProgException(t.ErrDescription);
             }
-            this.FillNewRepBar(ref u, 0);
+            this.getShortCuts(ref u, 0);
 
             return true;
         }
@@ -248,7 +248,7 @@ public partial class ESUserRepo : BOSet
             {
                 s = this.MainTable.GetFldText("P2");
             }
-            s = DBHelper.DecryptSM4(s);
+            s = DBHelper.DecryptSM4(s, "");
         }
 
         return pwdMd5 == s;
@@ -295,12 +295,12 @@ public partial class ESUserRepo : BOSet
             this.MainTable.ClearValues();
 
             this.MainTable.SetFldValue("UserId", userId, userId, 0, null, Enum_FldValueState.normal, true, false);
-            this.MainTable.SetFldValue("AddPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(pwd), "<SM4_KEY>"), 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("AddPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(pwd), ESUser1.PwdKey), 0, false, null, Enum_FldValueState.normal, true, false, true);
             this.MainTable.SetFldValue("AddPwdType", CESEnum_PwdType.IsSM3SM4, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "AddPwd,AddPwdType") == false)
+            if (this.MainTable.Update2DB(-1, "", "AddPwd,AddPwdType") == false)
             {
                 this.SetErr(this.MainTable.ErrInfo);
                 return false;
@@ -339,7 +339,7 @@ public partial class ESUserRepo : BOSet
         {
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "DeptId") == false)
+            if (this.MainTable.Update2DB(-1, "", "DeptId") == false)
             {
                 this.SetErr(this.MainTable.ErrInfo);
                 this.RollbackTrans();
@@ -507,7 +507,7 @@ public partial class ESUserRepo : BOSet
             ServerIni ini = new ServerIni();
             ini.Read(AppDomain.CurrentDomain.BaseDirectory + "server.ini");
 
-            string encryPwd = ini.EncryPwd(dbPwd);
+            string encryPwd = DBHelper.EncryptInner(dbPwd);
             CLDBCommon.DBAgent dba = new CLDBCommon.DBAgent();
 
             bool ret = dba.CanConnect(ini.dbmsType, ini.dbServer, ini.dbPort, "ESSystem", ini.dbUid, encryPwd, true, ini.driverType, DBHelper.GetDBDriver( ini.dbmsType), "", "", ini.entryDb);
@@ -564,7 +564,7 @@ public partial class ESUserRepo : BOSet
                 u = GetOne(userLogin, CESEnum_KeyName.esByNo);
             }
 
-            if (this.CheckPwdSystem(newPwd, u.Id) == false)
+            if (this.Dully(newPwd, u.Id) == false)
             {
                 return false;
             }
@@ -579,20 +579,20 @@ public partial class ESUserRepo : BOSet
 
             u.Pwd = newPwd;
 
-            this.MainTable.SetFldValue("UserPwd", u.PwdCipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            this.MainTable.SetFldValue("PwdType", u.PwdCipherType, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            this.MainTable.SetFldValue("P2", u.P2Cipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("UserPwd", u._pwdHash, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            this.MainTable.SetFldValue("P2", u._pwd, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.MainTable.SetFldValue("PwdDate", this.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime), 0, false, null, Enum_FldValueState.plainText, true, false, true);
             this.MainTable.SetFldValue("AccessToken", "", 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             BOTable historyTable = this.SubTable("ES_UserPwdHis");
             historyTable.SetFldValue("UserId", u.Id, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            historyTable.SetFldValue("Pwd", u.PwdCipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
-            historyTable.SetFldValue("PwdType", u.PwdCipherType, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            historyTable.SetFldValue("Pwd", u._pwdHash, 0, false, null, Enum_FldValueState.normal, true, false, true);
+            historyTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
-            this.MainTable.Update2DB("", "UserPwd,PwdType,P2,PwdDate,AccessToken");
-            historyTable.Add2DB("UserId,Pwd,PwdType");
+            this.MainTable.Update2DB(-1, "", "UserPwd,PwdType,P2,PwdDate,AccessToken");
+            historyTable.Add2DB(-1, "UserId,Pwd,PwdType");
 
 
             if ( u.LinkId > 0 )
@@ -611,10 +611,10 @@ public partial class ESUserRepo : BOSet
                 historyTable.ClearValues();
                 historyTable.SetFldValue("ESUserId", u.Id, u.Id, 0, null, Enum_FldValueState.normal, true, false);
                 historyTable.SetFldValue("AppId", this.m_oConnState.loginInfo.appId, this.m_oConnState.loginInfo.appId, 0, null, Enum_FldValueState.normal, true, false);
-                historyTable.SetFldValue("Pwd", u.PwdCipher, 0, false, null, Enum_FldValueState.normal, true, false, true);
-                historyTable.SetFldValue("PwdType", u.PwdCipherType, 0, false, null, Enum_FldValueState.normal, true, false, true);
+                historyTable.SetFldValue("Pwd", u._pwdHash, 0, false, null, Enum_FldValueState.normal, true, false, true);
+                historyTable.SetFldValue("PwdType", u.PwdType, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
-                if (historyTable.Update2DB("ESUserId,AppId", "Pwd,PwdType") == false)
+                if (historyTable.Update2DB(-1, "ESUserId,AppId", "Pwd,PwdType") == false)
                 {
                     throw new ESDBException(historyTable.ErrDescription);
                 }
@@ -665,7 +665,7 @@ public partial class ESUserRepo : BOSet
         }
 
         ESUser u = new ESUser();
-        this.FillOptions(ref u, 0 );
+        this.getOption(ref u, 0 );
         return u.Options;
     }
 
@@ -676,7 +676,7 @@ public partial class ESUserRepo : BOSet
 
         try
         {
-            this.OptionToTable(uo, userId, 0);
+            this.InitOptionData(uo, userId, 0);
             this.BeginTrans(ref bSelfTrans);
 
             BOTable t = this.SubTable("ES_UserOption");
@@ -706,7 +706,7 @@ public partial class ESUserRepo : BOSet
 
         try
         {
-            this.ShortcutsToTable(rtIds, userId);
+            this.InitNewRepBarData(rtIds, userId);
 
             this.BeginTrans(ref bSelfTrans);
 
@@ -745,7 +745,7 @@ public partial class ESUserRepo : BOSet
             t.SetFldValue(colName, colValue, 0, false, null, Enum_FldValueState.normal, true, false, true);
 
             this.BeginTrans(ref bSelfTrans);
-            t.Update2DB("", colName);
+            t.Update2DB(-1, "", colName);
             return this.CommitTrans(ref bSelfTrans);
         }
         catch (Exception ex)
@@ -794,7 +794,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "AccState,LockDate") == false)
+            if (this.MainTable.Update2DB(-1, "", "AccState,LockDate") == false)
             {
                 return false;
             }
@@ -834,7 +834,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (this.MainTable.Update2DB("", "UserPwd,LstLoginTime,P2") == false)
+            if (this.MainTable.Update2DB(-1, "", "UserPwd,LstLoginTime,P2") == false)
             {
                 throw new ESDBException(MainTable.ErrDescription);
             }
@@ -846,7 +846,7 @@ public partial class ESUserRepo : BOSet
             t.SetFldValue("AppId", this.m_oConnState.loginInfo.appId, this.m_oConnState.loginInfo.appId, 0, null, Enum_FldValueState.normal, true, false);
             t.SetFldValue("Pwd", null, 0, false, null, Enum_FldValueState.isNull, true, false, true);
 
-            if (t.Update2DB("ESUserId,AppId", "Pwd") == false)
+            if (t.Update2DB(-1, "ESUserId,AppId", "Pwd") == false)
             {
                 throw new ESDBException(t.ErrDescription);
             }
@@ -888,7 +888,7 @@ public partial class ESUserRepo : BOSet
 
             this.BeginTrans(ref bSelfTrans);
 
-            if (t.Update2DB("", "ShowField") == false)
+            if (t.Update2DB(-1, "", "ShowField") == false)
             {
                 this.SetErr(t.ErrInfo);
                 return false;
@@ -912,7 +912,7 @@ public partial class ESUserRepo : BOSet
     {
         this.ClearValues();
 
-        this.UserToMainTable( u, false, false, 0);
+        this.setWithBO(u, false, false, 0);
 
         bool b = this.MainTable.CheckUnique(0, true);
 
@@ -944,7 +944,7 @@ public partial class ESUserRepo : BOSet
         u.SynLogin = home.UiOption.SynLogin;
         u.ExitOnNewLogin = home.UiOption.ExitOnNewLogin;
 
-        if (this.Save(ref u, recFldFlag: false, b2DB: true,dbaTrans: null, oESAddPropSettings: ESAddPropSettings, bCallSPBefore: false ) == false)
+        if (this.Save(ref u) == false)
         {
             return false;
         }

@@ -14,13 +14,13 @@ public partial class cESM : BaseDBOperator
     void acb(IESRecordset rs, cRuleBase rule, bool hasTrans, string destColLabel, string defaultPrefix, bool forceCopy = false)
     {
         string prefix = "";
-        if (string.IsNullOrEmpty(this.yu))
+        if (string.IsNullOrEmpty(this.tmpSession.Key))
         {
             prefix = defaultPrefix;
         }
         else
         {
-            prefix = this.yu;
+            prefix = this.tmpSession.Key;
         }
 
         // 先获取要填充的表
@@ -35,12 +35,12 @@ public partial class cESM : BaseDBOperator
             case Enum_RuleType.eRuleUpd:
                 cRuleUpdRepo cRuleUpdRepo = new cRuleUpdRepo();
                 cRuleUpdRepo.Connect(base.m_oDba);
-                manners = cRuleUpdRepo.azs(rule.RuleId);
+                manners = cRuleUpdRepo.getSetMannerById(rule.RuleId);
                 break;
             case Enum_RuleType.eRuleInsDetail:
                 cRuleInsDetailRepo cRuleInsDetailRepo = new cRuleInsDetailRepo();
                 cRuleInsDetailRepo.Connect(base.m_oDba);
-                manners = cRuleInsDetailRepo.asw(rule.RuleId);
+                manners = cRuleInsDetailRepo.GetManner_(rule.RuleId);
                 break;
             default:
                 break;

@@ -24,7 +24,7 @@ public partial class cESM : BaseDBOperator
 		cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
 		cWorkItemRepo.Connect(m_oDba);
 		// The template id and name of the first work item are used for every item in the batch.
-		cWorkItem cWorkItem = cWorkItemRepo.GetById(array[0]);
+		cWorkItem cWorkItem = cWorkItemRepo.GetOne(array[0]);
 		if (cWorkItem == null)
 		{
 			ThrowError(cWorkItemRepo.ErrInfo);
@@ -451,7 +451,7 @@ public partial class cESM : BaseDBOperator
 				}
 				// For example, field 12 on table 3 gives "update T3 set F12=? where kk=?", keyed
 				// by the entry from passing_stdIds.
-				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				sink_SqlStr = string.Format("update T{0} set F{1}=? where kk=?", eSRtField.RttId.ToString(), eSRtField.Id.ToString());
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", text);
@@ -515,7 +515,7 @@ public partial class cESM : BaseDBOperator
 				{
 					ThrowError($"There is no field with rtfId of {key} on template {rtId}");
 				}
-				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				sink_SqlStr = string.Format("update T{0} set F{1}=? where kk=?", eSRtField.RttId.ToString(), eSRtField.Id.ToString());
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", stdId);
@@ -571,7 +571,7 @@ public partial class cESM : BaseDBOperator
 		{
 			cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
 			cWorkItemRepo.Connect(m_oDba);
-			cWorkItem cWorkItem = cWorkItemRepo.GetById(wiIds);
+			cWorkItem cWorkItem = cWorkItemRepo.GetOne(wiIds);
 			// wiIds is looked up as a single work item id here.
 			toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
 		}

@@ -77,7 +77,7 @@ public partial class cESM : BaseDBOperator
 
                     obRqs = this.aeb(sKey, iTId);
 
-                    yq = abx(sKey);
+                    yq = GetRtTables(sKey);
 
                     sRtIds = dctToCommit[sKey];
                     // 将给出的任务信息用##@@分割，并存于sRtIds_array数组
@@ -113,7 +113,7 @@ public partial class cESM : BaseDBOperator
                             objActType = (Enum_AutoCommitType)int.Parse(srtIds_sArr[7]);
                             sWiIds = sWiId;
 
-                            aba(sKey, iUserId, iTId, false);
+                            InitLockAndHiddenInf(sKey, iUserId, iTId, false);
 
                             // 需要以任务ID获取附件文件下载路径
                             cESParams oParams = new cESParams();
@@ -260,7 +260,7 @@ public partial class cESM : BaseDBOperator
                     }
                 }
 
-                ade(yr);
+                PackDeletedRules(yr);
 
                 // This commits whatever the last pass left open. If it fails, the method returns
                 // false at once, before any message is sent.
@@ -342,7 +342,7 @@ public partial class cESM : BaseDBOperator
     {
         // Rows with the same RtId must come one after another. A RtId that shows up again after a
         // different one would be added to the dictionary a second time, and Dictionary.Add throws.
-        var obDT = this.yt.hag(autoCommit);
+        var obDT = this.yt.GetAutoCommitTable(autoCommit);
         Dictionary<string, string> dct意义待定 = new Dictionary<string, string>();
 
         // An empty result yields an empty dictionary, and the caller then returns true at once.
@@ -612,7 +612,7 @@ public partial class cESM : BaseDBOperator
 
                 cWorkItemRepo objWIRep = new cWorkItemRepo();
                 objWIRep.Connect(objConnState);
-                cWorkItems objWIs = objWIRep.hjb();
+                cWorkItems objWIs = objWIRep.getNormalWiUnReadOrComLst();
                 if (objWIs == null)
                 {
                     SetErr(objWIRep.ErrInfo);
@@ -626,7 +626,7 @@ public partial class cESM : BaseDBOperator
 
                 cProcInstRepo objProcInstRep = new cProcInstRepo();
                 objProcInstRep.Connect(objConnState);
-                if (!objProcInstRep.haj(objWIs))
+                if (!objProcInstRep.SendDeadlineNotices(objWIs))
                 {
                     sErrInfo += "(" + objConnState.db + "," + objProcInstRep.ErrNumber.ToString() + ")" + objProcInstRep.ErrDescription + "\n";
                     continue;
@@ -955,7 +955,7 @@ public partial class cESM : BaseDBOperator
             {
                 cWorkItemRepo objWIR = new cWorkItemRepo();
                 objWIR.JoinTrans(this);
-                objWIR.hiv(wiIds, ignoreSesId);
+                objWIR.deleteWis(wiIds, ignoreSesId);
             }
             // Reserved automatic ids are freed only when session checks are ignored. They are
             // freed under the current session id.

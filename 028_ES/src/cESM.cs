@@ -10,10 +10,10 @@ public partial class cESM : BaseDBOperator
 {
     public const string cstStaticConnSesId = "a00000";
 
-    private cRuleAgent ruleAgent;
+    private cRuleAgent yo;
     private string extInfo;
 
-    private CESEnum_IMesop imesop;
+    private CESEnum_IMesop yv;
 
     /// <summary>
     /// Exposes the private fileFormat field, which is initialised at declaration and so is never
@@ -33,7 +33,7 @@ public partial class cESM : BaseDBOperator
     }
     
     #region System settings    
-    private cESSysSetting sysSetting;
+    private cESSysSetting za;
     #endregion    
 
     private int curState;
@@ -41,9 +41,9 @@ public partial class cESM : BaseDBOperator
 
     private IDBAccessor localDba = null;
 
-    private cTmp curTmp = null;
-    private cTmpRepo curTmpRepo = null;
-    private cRepCaseRepo curRepCaseRepo = null;
+    private cTmp zm = null;
+    private cTmpRepo zn = null;
+    private cRepCaseRepo zo = null;
 
     private CESEnum_fileFormat fileFormat = new CESEnum_fileFormat();
 
@@ -212,7 +212,7 @@ public partial class cESM : BaseDBOperator
         tabRepo.JoinTrans(this);
         ESRtTable oRtTab = tabRepo.GetOne(rtTabId);
         // Group fields are read below, so this call must come before the GrpFields check.
-        oRtTab.cqz();
+        oRtTab.SetGrpFields();
         if (oRtTab.GrpFields.Count > 0)
         {
             string sortFlds = "";
@@ -269,7 +269,7 @@ public partial class cESM : BaseDBOperator
 
         MbKpiRepository repo = new MbKpiRepository(st);
         repo.JoinTrans(this);
-        repo.fqz(refIds, refDBTableIds, tables);
+        repo.OneClickAddKpiFromMbKpis(refIds, refDBTableIds, tables);
     }
 
     private void GetFieldsFromOldDBTable(ref int refTabId, ref string refFldIds, string oldDBName, string newDBName = "", string setName = "")
@@ -403,7 +403,7 @@ public partial class cESM : BaseDBOperator
 
         ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
-        cw drs = drRepo.cey(Enum_DataRef_RefType.eRefInStdFilter, refTabId == 0 ? "" : refTabId.ToString(), refFldIds, "", "");
+        ESDataRefList drs = drRepo._GetRefList(Enum_DataRef_RefType.eRefInStdFilter, refTabId == 0 ? "" : refTabId.ToString(), refFldIds, "", "");
         if (drs == null)
             return "";
         if (drs.Count == 0)
@@ -416,10 +416,10 @@ public partial class cESM : BaseDBOperator
         string refNames = "";
         string curRefNames = "";
         string stdIds = "";
-        foreach (cv eachDataRef in drs)
+        foreach (ESDataRefItem eachDataRef in drs)
         {
-            ownerId = eachDataRef.ceq;
-            refNames = eachDataRef.ces;
+            ownerId = eachDataRef.RefId;
+            refNames = eachDataRef.ObjName;
             if (!stdRefs.ContainsKey(ownerId))
                 stdRefs.Add(ownerId, refNames);
             else
@@ -451,7 +451,7 @@ public partial class cESM : BaseDBOperator
                 {
                     // Failures here throw ESProgException directly instead of calling ThrowError.
                     // The exception still escapes to the caller's catch and rollback.
-                    if (!listRepo.dno(eachList, stdRefNames, refDBTableIds, tables))
+                    if (!listRepo.RefreshFilterOnRtf(eachList, stdRefNames, refDBTableIds, tables))
                         throw new ESProgException(listRepo.ErrDescription);
                     Pubfunc.f_appItemToList(stdRefNames, ref retIds, ",");
                 }
@@ -490,32 +490,32 @@ public partial class cESM : BaseDBOperator
         repo.JoinTrans(this);
         // Each rule kind is rewritten in turn, and the first failure aborts the remaining kinds
         // through ThrowError.
-        if (!repo.ayp(refIds, refDBTableIds, tables))
+        if (!repo.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
 
         cRuleUpdRepo up = new cRuleUpdRepo();
         up.JoinTrans(this);
-        if (!up.azr(refIds, refDBTableIds, tables))
+        if (!up.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(up.ErrInfo);
 
         cRuleNewCaseRepo nc = new cRuleNewCaseRepo();
         nc.JoinTrans(this);
-        if (!nc.auf(refIds, refDBTableIds, tables))
+        if (!nc.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(nc.ErrInfo);
 
         cRuleDelCaseRepo dc = new cRuleDelCaseRepo();
         dc.JoinTrans(this);
-        if (!dc.art(refIds, refDBTableIds, tables))
+        if (!dc.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(dc.ErrInfo);
 
         cRuleInsDetailRepo ndt = new cRuleInsDetailRepo();
         ndt.JoinTrans(this);
-        if (!ndt.asu(refIds, refDBTableIds, tables))
+        if (!ndt.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(ndt.ErrInfo);
 
         cRuleDelDetailRepo dt = new cRuleDelDetailRepo();
         dt.JoinTrans(this);
-        if (!dt.asd(refIds, refDBTableIds, tables))
+        if (!dt.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(dt.ErrInfo);
 
         cRuleInsDTRepo ndd = new cRuleInsDTRepo();
@@ -525,22 +525,22 @@ public partial class cESM : BaseDBOperator
 
         cRuleWebApiReaderRepo wr = new cRuleWebApiReaderRepo();
         wr.JoinTrans(this);
-        if (!wr.bbb(refIds, refDBTableIds, tables))
+        if (!wr.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(wr.ErrInfo);
 
         cRuleWebApiWriterRepo ww = new cRuleWebApiWriterRepo();
         ww.JoinTrans(this);
-        if (!ww.bbq(refIds, refDBTableIds, tables))
+        if (!ww.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(ww.ErrInfo);
         
         cRuleProceduresRepo pd = new cRuleProceduresRepo();
         pd.JoinTrans(this);
-        if (!pd.awv(refIds, refDBTableIds, tables))
+        if (!pd._ReplaceSpecs(refIds, refDBTableIds, tables))
             ThrowError(pd.ErrInfo);
         
         cRuleNewWordRepo nw = new cRuleNewWordRepo();
         nw.JoinTrans(this);
-        if (!nw.aut(refIds, refDBTableIds, tables))
+        if (!nw.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(nw.ErrInfo);
     }
 
@@ -555,7 +555,7 @@ public partial class cESM : BaseDBOperator
 
         ESRtFieldRepo repo = new ESRtFieldRepo();
         repo.JoinTrans(this);
-        repo.coj(refIds, refDBTableIds, tables);
+        repo.UpdateLinkOpSpecs(refIds, refDBTableIds, tables);
         return refIds;
     }
 
@@ -597,7 +597,7 @@ public partial class cESM : BaseDBOperator
 
         ESRtFieldRepo repo = new ESRtFieldRepo();
         repo.JoinTrans(this);
-        repo.cpf(refTabId, retIds, refDBTableIds, tables);
+        repo.UpdateNotNullConds(refTabId, retIds, refDBTableIds, tables);
     }
 
     private string CommitRtOpCondExpr(string refDBTableIds, string tables, int refTabId, string include)
@@ -611,7 +611,7 @@ public partial class cESM : BaseDBOperator
 
         ESRtFieldRepo repo = new ESRtFieldRepo();
         repo.JoinTrans(this);
-        repo.cok(refIds, refDBTableIds, tables);
+        repo.UpdateTreeFilters(refIds, refDBTableIds, tables);
         return refIds;
     }
 
@@ -656,14 +656,14 @@ public partial class cESM : BaseDBOperator
     {
         ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
-        cw drs = drRepo.cey(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
+        ESDataRefList drs = drRepo._GetRefList(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
         // A null result means the lookup failed, so ThrowError is called. An empty result means
         // nothing references the target.
         if (drs == null) { ThrowError(drRepo.ErrInfo); }
         if (drs.Count == 0) { return ""; }
 
         string sRet = "";
-        foreach (cv eachDataRef in drs) { Pubfunc.f_appItemToList(eachDataRef.ceq, ref sRet, ","); }
+        foreach (ESDataRefItem eachDataRef in drs) { Pubfunc.f_appItemToList(eachDataRef.RefId, ref sRet, ","); }
 
         return sRet;
     }
@@ -673,7 +673,7 @@ public partial class cESM : BaseDBOperator
     {
         ESDataRef drRepo = new ESDataRef();
         drRepo.Connect(m_oDba);
-        cw drs = drRepo.cey(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
+        ESDataRefList drs = drRepo._GetRefList(refType, refTabId, refFldIds, refTabId4Fld, refFldIds4Fld);
         if (drs == null) { ThrowError(drRepo.ErrInfo); }
         if (drs.Count == 0) { return ""; }
 
@@ -681,10 +681,10 @@ public partial class cESM : BaseDBOperator
         // refNames is reset only once at least one reference exists. When nothing is found, the
         // caller's value is kept and "" is returned.
         refNames = "";
-        foreach (cv eachDataRef in drs)
+        foreach (ESDataRefItem eachDataRef in drs)
         {
-            Pubfunc.f_appItemToList(eachDataRef.ceq, ref sRet, ",");
-            Pubfunc.f_appItemToList(eachDataRef.ces, ref refNames, ",");
+            Pubfunc.f_appItemToList(eachDataRef.RefId, ref sRet, ",");
+            Pubfunc.f_appItemToList(eachDataRef.ObjName, ref refNames, ",");
         }
 
         return sRet;
@@ -750,7 +750,7 @@ public partial class cESM : BaseDBOperator
 
         ESDelTaskRepo repo = new ESDelTaskRepo();
         repo.JoinTrans(this);
-        if (!repo.cka(refIds, refNames, refDBTableIds, tables))
+        if (!repo.RefreshSpec(refIds, refNames, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
     }
 
@@ -766,7 +766,7 @@ public partial class cESM : BaseDBOperator
 
         ESResaveTaskRepo repo = new ESResaveTaskRepo();
         repo.JoinTrans(this);
-        if (!repo.cln(refIds, refNames, refDBTableIds, tables))
+        if (!repo.RefreshSpec(refIds, refNames, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
     }
 
@@ -782,7 +782,7 @@ public partial class cESM : BaseDBOperator
 
         ESInitDataTaskRepo repo = new ESInitDataTaskRepo();
         repo.JoinTrans(this);
-        if (!repo.ckj(refIds, refNames, refDBTableIds, tables))
+        if (!repo.RefreshSpec_(refIds, refNames, refDBTableIds, tables))
             ThrowError(repo.ErrInfo);
     }
 
@@ -839,7 +839,7 @@ public partial class cESM : BaseDBOperator
 
         ESSmCmdQryRepo repo = new ESSmCmdQryRepo();
         repo.JoinTrans(this);
-        repo.gwy(refIds, refDBTableIds, tables);
+        repo._RefreshSmCmdSpec(refIds, refDBTableIds, tables);
     }
     #endregion
     

@@ -31,7 +31,7 @@ public class cGetData : BOSet
             ThrowError(string.Format("Table {0} is not defined.", tname));
         }
         ESRtTable t = ts.Item(tname);
-        joinType = t.hlr;
+        joinType = t.JoinTypeStr;
         initMainTable(t, ref orderBy, ref hiddenCols, ref attchJoin, fromMobile, false);
         ClearSubTables();
         foreach (ESRtTable o in ts)
@@ -110,13 +110,13 @@ public class cGetData : BOSet
         {
             return;
         }
-        if (lp.ContainsKey(t.Name))
+        if (m_SubTables.ContainsKey(t.Name))
         {
             return;
         }
         string hc = "";
         AddSubTable(t.Name, t.RefName, "", "dt_" + t.Id.ToString(), t.Style == CESEnum_TabStyle.simple, Enum_SaveAction.none, Enum_RelaType.One2Many, "", "");
-        BOTable bot = lp[t.Name];
+        BOTable bot = m_SubTables[t.Name];
         string ac = "";
         setTableFld(t, ref bot, ref hc, ref hc, ref ac, true, false, true, false);
         m_hSubTableProp[t.Name].AttchJoin = ac;
@@ -605,7 +605,7 @@ public class cGetData : BOSet
             {
                 rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref selFlds, ref rowCount, SqlCols_all, SqlTables_all, SqlWhere_all, SqlOrderBy_user, queryParms, st.dbMajorVersion, mbFldsIsNotNull, false);
             }
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, rt.hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, rt.hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -766,7 +766,7 @@ public class cGetData : BOSet
                 rs = _GetData_wfi(dt, ref rowCount, ref hiddenCols, rcIds, wiId, userOpt, pageSize, pageNo, sortName,
                     sortType, dataFilterXml, likeStr, likeFlds);
             }
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, dt.hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, dt.hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -1078,7 +1078,7 @@ public class cGetData : BOSet
             cESParams queryParms = new cESParams();
             IESRecordset rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref sf, ref rowCount
                 , "*", SqlTables_pages, "", SqlOrderBy_user, queryParms, st.dbMajorVersion, false, false);
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -1210,7 +1210,7 @@ public class cGetData : BOSet
             cESParams queryParms = new cESParams();
             IESRecordset rs = SqlHelper.GetOnePage(m_oDba, pageSize, ref pageNo, ref selFld, ref rowCount
                 , SqlCols_all, SqlTables_done, SqlWhere_done, SqlOrderBy_user, queryParms, st.dbMajorVersion, false, false);
-            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hlp); }
+            if (rs != null) { DBHelper.DataDecryptSM4_rs(rs, pt_.Item(tname).hasDataEncryptFld); }
             return rs;
         }
         catch (Exception ee)
@@ -1340,7 +1340,7 @@ public class cGetData : BOSet
             bool canSearch = true;
             string tmpSqls = "";
             IESRecordset countRs = null;
-            foreach (BOTable subBot in lp.Values)
+            foreach (BOTable subBot in m_SubTables.Values)
             {
                 if (!subBot.TableAlias.StartsWith("dt_"))
                 {
@@ -1690,7 +1690,7 @@ public class cGetData : BOSet
             }
             else
             {
-                if (!lp.ContainsKey(tRealName))
+                if (!m_SubTables.ContainsKey(tRealName))
                 {
                     continue;
                 }

@@ -538,7 +538,7 @@ public class cRuleAgent:BaseDBOperator
             {
                 useTrans = int.Parse(t.GetAttribute("useTrans"));
             }
-            if (!rtp.csp(useDba, tabId, fldIds, m_tCaseInfo.KK, hasEmptyId, headMark, distinctFromSelf, m_sLocalDbKey, hasCn,
+            if (!rtp.CreateTempTable(useDba, tabId, fldIds, m_tCaseInfo.KK, hasEmptyId, headMark, distinctFromSelf, m_sLocalDbKey, hasCn,
                 ruleType == Enum_RuleType.eRuleNewCase || ruleType == Enum_RuleType.eRuleNewWord, useTrans, fromRules))
             {
                 throw new ESUserInputException(rtp.ErrDescription);
@@ -818,7 +818,7 @@ public class cRuleAgent:BaseDBOperator
             bFillNotMatched = false;
             insBatch = "";
             string spec = m_oRuleQry.RuleSpec;
-            string preSpec = m_oRuleQry.hkr;
+            string preSpec = m_oRuleQry.m_oRuleSpec_TmpTabSql;
             if (m_oRuleQry.RuleType != Enum_RuleType.eRuleCaxQry)
             {
                 caxLocalDb = "";
@@ -827,15 +827,15 @@ public class cRuleAgent:BaseDBOperator
             if (m_oRuleQry.RuleType == Enum_RuleType.eRuleWebApiReader)
             {
                 IESRecordset rsParams = null;
-                if (!string.IsNullOrEmpty(m_oRuleQry.hkp))
+                if (!string.IsNullOrEmpty(m_oRuleQry.m_oRuleSpec))
                 {
                     string sql = "";
                     cESParams ps = new cESParams();
                     IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-                    akj(m_oRuleQry.hkp, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
+                    akj(m_oRuleQry.m_oRuleSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                     rsParams = srvDba.CommitQuery(sql, null, null, true);
-                    DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rsParams);
+                    DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rsParams, "");
                 }
 
                 cESM esm = new cESM();
@@ -847,7 +847,7 @@ public class cRuleAgent:BaseDBOperator
             }
             else if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry)
             {
-                if (!PrepareProcParams(m_oRuleQry.hkq, m_oRuleQry.RuleId, m_oRuleQry.DistinctFromSelf, false))
+                if (!PrepareProcParams(m_oRuleQry.m_oRuleSpec_Pro, m_oRuleQry.RuleId, m_oRuleQry.DistinctFromSelf, false))
                 {
                     needFill = false;
                     return true;
@@ -866,9 +866,9 @@ public class cRuleAgent:BaseDBOperator
                         m_oDba.ExecSql(ref sql, ps);
                     }
 
-                    if (m_oRuleQry.hks != "")
+                    if (m_oRuleQry.m_oRuleSpec_ExecSql != "")
                     {
-                        akj(m_oRuleQry.hks, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
+                        akj(m_oRuleQry.m_oRuleSpec_ExecSql, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                         sql = SqlHelper.MakeSql(sql, ps, m_oDba.DBMSType, "", false, false);
                         IESRecordset procRs = m_oDba.CommitQuery(sql, ps, null, false);
                         using (procRs)
@@ -892,11 +892,11 @@ public class cRuleAgent:BaseDBOperator
                         }
                     }
                 }
-                else if (m_oRuleQry.hks != "")
+                else if (m_oRuleQry.m_oRuleSpec_ExecSql != "")
                 {
                     string tmpTab = "#" + cRuleBase.cst_Tmp_ProcRecordsetTab.Substring(1) + Pubfunc.RandomNumber(6);
                     spec = spec.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
-                    string fillSpec = m_oRuleQry.hks.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
+                    string fillSpec = m_oRuleQry.m_oRuleSpec_ExecSql.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
                     akj(fillSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oDba.DBMSType, "", false, false);
                     m_oDba.ExecSql(ref sql, ps);
@@ -1084,12 +1084,12 @@ public class cRuleAgent:BaseDBOperator
         if (rule.RuleType == Enum_RuleType.eRuleWebApiReader)
         {
             IESRecordset rsParams = null;
-            if (!string.IsNullOrEmpty(rule.hkp))
+            if (!string.IsNullOrEmpty(rule.m_oRuleSpec))
             {
                 string sql = "";
                 cESParams ps = new cESParams();
                 IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-                akj(rule.hkp, ref sql, ref ps, false, false, rule.DistinctFromSelf, srvDba, rule.RuleType);
+                akj(rule.m_oRuleSpec, ref sql, ref ps, false, false, rule.DistinctFromSelf, srvDba, rule.RuleType);
                 sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                 rsParams = srvDba.CommitQuery(sql, null, null, true);
             }
@@ -1123,8 +1123,8 @@ public class cRuleAgent:BaseDBOperator
                 return false;
             }
 
-            DBHelper.DataDecryptSM4_rs(rs);
-            DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs);
+            DBHelper.DataDecryptSM4_rs(rs, "");
+            DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs, "");
             cRuleProcedure proc;
             if (m_oProcedures.ContainsKey(ruleId))
             {
@@ -1148,7 +1148,7 @@ public class cRuleAgent:BaseDBOperator
 
             using (rs)
             {
-                m_tCaseInfo.ProcParams = proc.awp(rs);
+                m_tCaseInfo.ProcParams = proc._getProcedureParamValues(rs);
             }
         }
         return true;
@@ -1185,7 +1185,7 @@ public class cRuleAgent:BaseDBOperator
         {
             return false;
         }
-        if (m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.axa() == 0)
+        if (m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.GetFirstHeadMarkIndex() == 0)
         {
             return false;
         }
@@ -1266,8 +1266,8 @@ public class cRuleAgent:BaseDBOperator
 
             if (!m_oRuleQry.FillManner.HasMatchOp && !hasPicOrLink)
             {
-                DBHelper.DataDecryptSM4_rs(rs);
-                DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs);
+                DBHelper.DataDecryptSM4_rs(rs, "");
+                DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rs, "");
                 if (!m_oLocalDba.SaveIntoLocalDB(rs, m_oDestLocalTable.TableName, m_tCaseInfo.KK, ordFlds))
                 {
                     throw new Exception(m_oLocalDba.errDescription);
@@ -1564,7 +1564,7 @@ public class cRuleAgent:BaseDBOperator
         string cboName = cboPrefix;
         bool byCell = false;
         bool hasMatchOp = m_oRuleQry.FillManner.HasMatchOp;
-        if (hasMatchOp && m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.axa() == 0)
+        if (hasMatchOp && m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.GetFirstHeadMarkIndex() == 0)
         {
             byCell = true;
         }
@@ -1691,7 +1691,7 @@ public class cRuleAgent:BaseDBOperator
         ESRuleQry_FillSet fillSet = m_oRuleQry.FillManner;
         if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry && m_oRuleQry.FillManner.Count == 0)
         {
-            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.avg();
+            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.GetFillItems();
         }
 
         for (int i = 0; i < rs.fieldCount; i++)
@@ -1794,7 +1794,7 @@ public class cRuleAgent:BaseDBOperator
         ESRuleQry_FillSet fillSet = m_oRuleQry.FillManner;
         if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry && m_oRuleQry.FillManner.Count == 0)
         {
-            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.avg();
+            fillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.GetFillItems();
         }
 
         if (!fillSet.ContainsKey(fldName))
@@ -2417,7 +2417,7 @@ public class cRuleAgent:BaseDBOperator
         dtm.SetTableName(m_oRuleQry.DestTabLocalName, "", "", "", "");
         dtm.AddField("kk", ESDataTypes.esString, "", "", 0, true);
         dtm.AddField("rn", ESDataTypes.esInteger);
-        bool crossByHead= m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.axa()==0;
+        bool crossByHead= m_oRuleQry.FillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oRuleQry.FillManner.GetFirstHeadMarkIndex()==0;
         if (m_oRuleQry.FillManner.DestTabStyle!=CESEnum_TabStyle.cross || crossByHead== true)
         {
             dtm.AddField("cn", ESDataTypes.esInteger);
@@ -2431,7 +2431,7 @@ public class cRuleAgent:BaseDBOperator
         ESRuleQry_FillSet tbFillSet = m_oRuleQry.FillManner;
         if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry && m_oRuleQry.FillManner.Count == 0)
         {
-            tbFillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.avg();
+            tbFillSet = m_oProcedures.Item(m_oRuleQry.RuleId).ParamSet.GetFillItems();
         }
         foreach (ESRuleQry_FillItem iFillSet in tbFillSet)
         {
@@ -2598,9 +2598,9 @@ public class cRuleAgent:BaseDBOperator
                         if (ru.RuleType == Enum_RuleType.eRuleNewWord || ru.RuleType == Enum_RuleType.eRuleWebApiWriter)
                         {
                             //保存地址新建生成案卷volso路径中可能有加密数据，此处做解密处理
-                            DBHelper.DataDecryptSM4_rs(a);
+                            DBHelper.DataDecryptSM4_rs(a, "");
                         }
-                        DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(a);
+                        DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(a, "");
                     }
                     
                     break;
@@ -2679,11 +2679,11 @@ public class cRuleAgent:BaseDBOperator
                         sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", m_oConnState.dbmsType != DBMSTypes.mssql2000 && ru.RuleType == Enum_RuleType.eRuleInsDetail
                             , false);
                         //oracle代码生成中插入新case主表数据会添加ExcelServerCHG=1，此处手动屏蔽
-                        if (!ru.hkt && sql.Contains(",ExcelServerCHG=1") && ru.RuleType == Enum_RuleType.eRuleUpd)
+                        if (!ru.UpdTmpCase && sql.Contains(",ExcelServerCHG=1") && ru.RuleType == Enum_RuleType.eRuleUpd)
                         {
                             sql = sql.Replace(",ExcelServerCHG=1","");
                         }
-                        if (!ru.hkt && sql.Contains(",1 as ExcelServerCHG") && ru.RuleType == Enum_RuleType.eRuleInsDetail)
+                        if (!ru.UpdTmpCase && sql.Contains(",1 as ExcelServerCHG") && ru.RuleType == Enum_RuleType.eRuleInsDetail)
                         {
                             sql = sql.Replace(",1 as ExcelServerCHG", ",0 as ExcelServerCHG");
                         }
@@ -2713,7 +2713,7 @@ public class cRuleAgent:BaseDBOperator
                     a = execDba.CommitQuery(sql, null, "", true);
                     break;
                 case Enum_RuleType.eRuleProcedureExec:
-                    if (PrepareProcParams(ru.hkq, ru.RuleId, ru.DistinctFromSelf, useDb) == false)
+                    if (PrepareProcParams(ru.m_oRuleSpec_Pro, ru.RuleId, ru.DistinctFromSelf, useDb) == false)
                     {
                         return true;
                     }
@@ -3082,7 +3082,7 @@ public class cRuleAgent:BaseDBOperator
             {
                 ESRtTableRepo tabRepo = new ESRtTableRepo();
                 tabRepo.Connect(dba);
-                ESRtTable eLRt = tabRepo.csv(rule.RtIdDest, rule.DtNameDest);
+                ESRtTable eLRt = tabRepo.GetBO_onRtIdRttName(rule.RtIdDest, rule.DtNameDest);
                 if (eLRt== null)
                 {
                     ThrowError(tabRepo.ErrInfo);
@@ -3090,7 +3090,7 @@ public class cRuleAgent:BaseDBOperator
 
                 ESRtFieldRepo fldRepo = new ESRtFieldRepo();
                 fldRepo.Connect(dba);
-                fldRepo.cpg(rule.DtNameDest, eLRt.Fields, Enum_DataEncrypt_TriggerType.ByUpdRule);
+                fldRepo.EncryptFields(rule.DtNameDest, eLRt.Fields, Enum_DataEncrypt_TriggerType.ByUpdRule);
                 if (!dba.CommitTrans())
                 {
                     dba.RollbackTrans();
@@ -3119,7 +3119,7 @@ public class cRuleAgent:BaseDBOperator
         return rs;
     }
 
-    internal void alu(IDBAccessor dbaDest, string spec, string rc1, bool useDb = true)
+    internal void CreateCalFld(IDBAccessor dbaDest, string spec, string rc1, bool useDb = true)
     {
         XmlElement specEle = GetSpecElement(spec, !useDb);
         string sql = Pubfunc.getNodeAttr(specEle, "rollbacksql", "");
@@ -3245,7 +3245,7 @@ public class cRuleAgent:BaseDBOperator
                 ESRtTableRepo eLrtRepo = new ESRtTableRepo();
                 foreach (int ti in rtfsToShow.Keys)
                 {
-                    eLrtRepo.ctt(m_tCaseInfo.RtTables.ItemById(ti), rtfsToShow[ti], m_tCaseInfo.KK, ref vLst3, true, m_oLocalDba);
+                    eLrtRepo.GetExcelScriptData_(m_tCaseInfo.RtTables.ItemById(ti), rtfsToShow[ti], m_tCaseInfo.KK, ref vLst3, true, m_oLocalDba);
                 }
             }
             else

@@ -92,6 +92,7 @@ public class cRuleBase : BOItem
 
 	public string DtNameDest;
 	public string RtIdDest = "";
+	public string RtIdDestInLock = "", RtIdDestInLockDelete = "", RtIdDestInNotice = "", RtIdDestInHid = "", RtIdDestAutoCommit = "";
 
 	public bool ReSave;
 
@@ -1365,7 +1366,7 @@ public class cRuleBase : BOItem
         }
     }
 
-    private bool HasGroupByItem_(XmlElement oRoot)
+    protected bool HasGroupByItem_(XmlElement oRoot)
     {
         // True when any descendant, not the node itself, is a group function with ifgrpby=1.
         // IsAggregateItem_ checks the node itself.
@@ -2741,7 +2742,7 @@ public class cRuleBase : BOItem
             changedName = (replaceOriginalName != replaceTargetName);
             if (changedName)
             {
-                DBTables.che(replaceOriginalName, replaceTargetName);
+                DBTables.ChangeKey(replaceOriginalName, replaceTargetName);
             }
         }
         if (!string.IsNullOrEmpty(replaceFldNames))

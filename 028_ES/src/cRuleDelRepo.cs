@@ -1,3 +1,4 @@
+using com.alvorio.elasticsearch.core;
 using System;
 using System.Xml;
 using System.Data;
@@ -78,7 +79,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
 
         int idxRec = 0;
         BOTable oTblSub = SubTable("ES_RuleDelCase");
-        oTblSub.SetFldValue("RuleId", rClsU.RuleId, rClsU.hko, idxRec, null,
+        oTblSub.SetFldValue("RuleId", rClsU.RuleId, rClsU.OldId, idxRec, null,
             Enum_FldValueState.normal, true, false);
         oTblSub.SetFldValue("RtIdDest", rClsU.RtIdDest, idxRec, false, null,
             Enum_FldValueState.normal, true, false, true);
@@ -122,7 +123,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
             bRet = CommitTrans(ref bTrans);
             // Listeners are notified only after the commit succeeds.
             if (bRet)
-                x.NotifyChanged();
+                x.__n280381b4c8703632d91e387f();
             return bRet;
         }
         catch (Exception e)
@@ -228,7 +229,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
 
             bRet = CommitTrans(ref bTrans);
             if (bRet)
-                x.NotifyChanged();
+                x.__n280381b4c8703632d91e387f();
             return bRet;
         }
         catch (Exception e)
@@ -353,7 +354,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
         oTmpRepo.Connect(m_oDba);
         // The destination record type is resolved by name in this database, so the import does not
         // depend on ids from the source.
-        rClsU.RtIdDest = oTmpRepo.getRtId(rClsU.RtNameDest);
+        rClsU.RtIdDest = oTmpRepo.GetRtIdByName(rClsU.RtNameDest);
 
         rClsU.MakeDesc();
 
@@ -423,19 +424,19 @@ public class cRuleDelDetail : cRuleBase
             _ReplaceNameInContent(replaceDtName, replaceFldNames);
     }
 
-    internal string GenSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+    internal string MakeRowForRuleSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
     {
         try
         {
             _PreCompile(st, replaceDtName, replaceFldNames);
-            XmlElement root = m_oDocRet.CreateElement("specs");
+            XmlElement root = m_xmllUtil.CreateElement("specs");
 
             string sql, sqlPic, sqlLink, backsql, sqlResave;
             XmlElement nodeSpec = null;
 
             // The first spec is for the application store (usedb 0). The second, below, is for the
             // database (usedb 1) and is generated in form-data mode.
-            nodeSpec = m_oDocRet.CreateElement("spec");
+            nodeSpec = m_xmllUtil.CreateElement("spec");
             root.AppendChild(nodeSpec);  //应用库
             nodeSpec.SetAttribute("usedb", "0");
             _GenOneSpec(out sql, out sqlPic, out sqlLink, out backsql, out sqlResave, false);
@@ -452,7 +453,7 @@ public class cRuleDelDetail : cRuleBase
                 nodeSpec.SetAttribute("sqlResave", sqlResave);
             getSpec_(ref nodeSpec);
 
-            nodeSpec = m_oDocRet.CreateElement("spec");
+            nodeSpec = m_xmllUtil.CreateElement("spec");
             root.AppendChild(nodeSpec);  //数据库
             nodeSpec.SetAttribute("usedb", "1");
             _GenOneSpec(out sql, out sqlPic, out sqlLink, out backsql, out sqlResave, true);
@@ -470,8 +471,8 @@ public class cRuleDelDetail : cRuleBase
 
             if (!string.IsNullOrEmpty(ExecCond))
             {
-                XmlNode nodeCond = root.AppendChild(m_oDocRet.CreateElement("cond"));
-                nodeCond.InnerXml = _getExecSQL(st, replaceDtName, replaceFldNames);
+                XmlNode nodeCond = root.AppendChild(m_xmllUtil.CreateElement("cond"));
+                nodeCond.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
 
             return root.OuterXml;
@@ -652,7 +653,7 @@ public class cRuleDelDetail : cRuleBase
             desc = desc + sCRLF + sDesc2;
         string sDesc3 = _makeDesc_ExecCond(ExecCond, ref desc);
 
-        XmlElement nodeRuleDesc = m_oDocRet.CreateElement("desc");
+        XmlElement nodeRuleDesc = m_xmllUtil.CreateElement("desc");
         nodeRuleDesc.SetAttribute("txt", desc);
         // Table and record type names are shown in red, and conditions in green.
         if (!string.IsNullOrEmpty(DtNameDest))

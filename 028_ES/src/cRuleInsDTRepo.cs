@@ -204,7 +204,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         // The One2One detail is always row 0.
         int j = 0;
         BOTable t = SubTable("ES_RuleInsDT");
-        t.SetFldValue("RuleId", u.RuleId, u.hko, j);
+        t.SetFldValue("RuleId", u.RuleId, u.OldId, j);
         t.SetFldValue("DtIdDest", u.DtIdDest, j);
         t.SetFldValue("SDts", u.Dts, j);
         t.SetFldValue("JoinCond", u.JoinCond, j);
@@ -226,7 +226,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
 
             t = SubTable("ES_URuleFill");
 
-            t.SetFldValue("RuleId", u.RuleId, u.hko, j0);
+            t.SetFldValue("RuleId", u.RuleId, u.OldId, j0);
 
             t.SetFldValue("FldIdDest", fi.FldIdDest, j0);
             t.SetFldValue("Expr", fi.Expr, j0);
@@ -261,7 +261,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             // error returns false before the transaction begins.
             x.SysUserFld = ati();
 
-            x.RuleSpec = x.ata(m_oConnState);
+            x.RuleSpec = x.GetSpec_(m_oConnState);
 
             if (x.ErrInfo.HasError())
             {
@@ -357,7 +357,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 {
                     // Names are appended as "DtName.Name" comma lists, e.g. ids of fields Qty and
                     // Price in table Order give "Order.Qty,Order.Price".
-                    flds = rtfRepo.coo(u.AttRtfIds);
+                    flds = rtfRepo.GetFields(u.AttRtfIds);
 
                     foreach (var item in flds)
                     {
@@ -370,7 +370,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 if (!string.IsNullOrEmpty(u.AttShowRtfIds))
                 {
                     //get AttShowRtfNames via AttShowRtfIds
-                    flds = rtfRepo.coo(u.AttShowRtfIds);
+                    flds = rtfRepo.GetFields(u.AttShowRtfIds);
 
                     foreach (var item in flds)
                     {
@@ -411,7 +411,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             if (!containDisabled)
             {
                 //filter out rules with false status
-                MainTable.SetFilter("Op", ((int)cCERuleBase.Enum_Op.disable).ToString(), "not like");
+                MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
 
             }
 
@@ -457,7 +457,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             if (!filter.ContainDisabled)
             {
                 // Here the disable check runs after loading, on the Op list of each rule.
-                if (Pubfunc.f_itemExists(((int)cCERuleBase.Enum_Op.disable).ToString(), rl.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), rl.Op))
                 {
                     continue;
                 }
@@ -520,7 +520,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             PrepareSave_(ref TempVar_0);
             x.SysUserFld = ati();
 
-            x.RuleSpec = x.ata(m_oConnState, replaceDtName, replaceFldNames);
+            x.RuleSpec = x.GetSpec_(m_oConnState, replaceDtName, replaceFldNames);
 
             if (x.ErrInfo.HasError())
             {
@@ -588,10 +588,10 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 MainTable.AddValue2Filter("RuleId", ids[i0]);
             }
             // Only these four rule types are recompiled.
-            MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleProgSpec, "in");
-            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleMapping);
-            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleInsert);
-            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleRefImport);
+            MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleSms, "in");
+            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleMail);
+            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleMessage);
+            MainTable.AddValue2Filter("RuleType", (int)Enum_RuleType.eRuleUser);
 
             if (!GetList(true, false, "", false))
             {
@@ -703,12 +703,12 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         ESRtFieldRepo ESRF = new ESRtFieldRepo();
         ESRF.Connect(m_oDba);
         // Attachment names are turned back into field ids of this RtId.
-        ESRF.cpd(x.RtId, x.AttNames, ref x.AttRtfIds);
-        ESRF.cpd(x.RtId, x.AttShowRtfNames, ref x.AttShowRtfIds);
+        ESRF.GetRtfIdsByFullNames(x.RtId, x.AttNames, ref x.AttRtfIds);
+        ESRF.GetRtfIdsByFullNames(x.RtId, x.AttShowRtfNames, ref x.AttShowRtfIds);
 
         XmlElement mannerNode = (XmlElement)ruleNode.SelectSingleNode("Manners");
         // Fill entries are parsed against the destination table's fields.
-        x.SetManner.ank(mannerNode, table.Fields);
+        x.SetManner.LoadFromConfigNode(mannerNode, table.Fields);
         x.MakeDesc();
 
         if (x.ExistsInDB)

@@ -78,7 +78,7 @@ public class cRuleNewCase : cRuleBase
     /// selects with form data read from the database. Any exception is recorded through SetErr, and
     /// the method then returns "" instead of throwing.
     /// </summary>
-    internal string _getSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+    internal string _specFactory(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
     {
         try
         {
@@ -132,7 +132,7 @@ public class cRuleNewCase : cRuleBase
             if (!String.IsNullOrEmpty(ExecCond))
             {
                 XmlNode cond_e = specs_e.AppendChild(m_xmllUtil.CreateElement("cond"));
-                cond_e.InnerXml = _getExecCondSpec_(st, replaceDtName, replaceFldNames);
+                cond_e.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
             return specs_e.OuterXml;
         }
@@ -271,7 +271,7 @@ public class cRuleNewCase : cRuleBase
                 fldalias_ = "F" + fillmanner_.RtfIdDest.ToString();
             }
 
-            _ParseExpression(ref m_oAllExpr, fillmanner_.Expr, fillmanner_.BaseType, ref isql_, ref bAggregate, ref fldmap_param_e_);
+            _ParseExpression(ref m_oAllExpr, fillmanner_.Expr, (ClESRule.ESRuleDataType)fillmanner_.BaseType, ref isql_, ref bAggregate, ref fldmap_param_e_);
             item_e_ = m_xmllUtil.CreateElement("fld");
             item_e_.SetAttribute("baseType", ((int)fillmanner_.BaseType).ToString());
             item_e_.SetAttribute("expr", fillmanner_.Expr);
@@ -279,7 +279,7 @@ public class cRuleNewCase : cRuleBase
             item_e_.SetAttribute("fldName", fillmanner_.FldName);
             item_e_.SetAttribute("finalSql", isql_);
             item_e_.AppendChild(fldmap_param_e_);
-            adjustSqlByParam(item_e_, "select");
+            Add2AllExpr_(item_e_, "select");
             fldmap1fact_.Add(fldalias_, isql_);
         }
     }
@@ -296,7 +296,7 @@ public class cRuleNewCase : cRuleBase
         }
         string isql_ = "";
         string ihaving_ = "";
-        _ParseExpression(ref m_oAllExpr, exp_, (ClESRule.ESRuleDataType)ExpDataType.esDTypeBoolean, ref isql_, ref ihaving_, "where");
+        _ParseExpression(ref m_oAllExpr, exp_, (ClESRule.ESRuleDataType)Enum_ExpDataType.esDTypeBoolean, ref isql_, ref ihaving_, "where");
         if (!String.IsNullOrEmpty(isql_))
         {
             cond_.Add(isql_);

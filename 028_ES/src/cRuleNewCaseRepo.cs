@@ -310,7 +310,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         int index = 0;
         BOTable tb = SubTable(ESDBNames.Table_RuleNewCase);
         //now let me manage writable fields
-        tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldRuleId, index);
+        tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldId, index);
         tb.SetFldValue(ESDBNames.Fld_RtIdDest, x.RtIdDest);
         tb.SetFldValue(ESDBNames.Fld_FillerType, x.FillerType);
         tb.SetFldValue(ESDBNames.Fld_FillerRtfId, x.FillerRtfId);
@@ -326,7 +326,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         {
             ftr = x.FillManner.Item(i);
 
-            tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldRuleId, i);
+            tb.SetFldValue(ESDBNames.Fld_RuleId, x.RuleId, x.OldId, i);
             tb.SetFldValue(ESDBNames.Fld_RtfIdDest, ftr.RtfIdDest, i);
             tb.SetFldValue(ESDBNames.Fld_Expr, ftr.Expr, i);
             tb.SetFldValue(ESDBNames.Fld_IfIndex, ftr.IfIndex ? 1 : 0, i);
@@ -353,7 +353,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             cRuleBase basex = (cRuleBase)x;
             this.PrepareSave_(ref basex);
 
-            _validate(x);
+            _CheckFillRtDataEncrypt(x);
 
             x.RuleSpec = x._specFactory(m_oConnState);
 
@@ -383,7 +383,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             bool cmt = CommitTrans(ref ifinner);
             // The in-memory rule is refreshed only after the commit succeeds.
             if (cmt)
-            { basex.Refresh(); }
+            { basex.__n280381b4c8703632d91e387f(); }
             return cmt;
         }
         catch (System.Exception ex)
@@ -489,7 +489,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             cRuleBase basex = (cRuleBase)x;
             this.PrepareSave_(ref basex);
 
-            _validate(x);
+            _CheckFillRtDataEncrypt(x);
 
             x.RuleSpec = x._specFactory(m_oConnState, replaceDtName, replaceFldNames);
 
@@ -516,7 +516,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             basex = (cRuleBase)x;
             bool cmt = CommitTrans(ref ifinner);
             if (cmt)
-            { basex.Refresh(); }
+            { basex.__n280381b4c8703632d91e387f(); }
             return cmt;
         }
         catch (System.Exception ex)
@@ -661,8 +661,8 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
                 fldname = rft.GetFldText(ESDBNames.Fld_FldName, i);
                 if (x.FillerRtfId == rftid)
                 {
-                    x.FillerRtfFldName = fldname;
-                    x.FillerRtName = dtname;
+                    x.m_rtfName = fldname;
+                    x.m_DTName = dtname;
                 }
 
                 // Only the first fill entry with this field id receives the table name.
@@ -714,11 +714,11 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         tpro.Connect(this.m_oDba);
 
         // The destination is resolved by RtNameDest in this database, not carried over as an id.
-        x.RtIdDest = tpro.GetIdByName(x.RtNameDest);
+        x.RtIdDest = tpro.GetRtIdByName(x.RtNameDest);
         x.FillerType = Pubfunc.getNodeAttr(ele, "FillerType", 0);
         x.IfQuickOpen = Pubfunc.getNodeAttr(ele, "IfQuickOpen", 0) != 0;
         x.AutoCommit = Pubfunc.getNodeAttr(ele, "AutoCommit", 0) != 0;
-        x.FillerRtfFldName = Pubfunc.getNodeAttr(ele, "rtfName", "");
+        x.m_rtfName = Pubfunc.getNodeAttr(ele, "rtfName", "");
         x.RuleRemark = Pubfunc.getNodeAttr(ele, "RuleRemark", "");
         x.ReSave = Pubfunc.getNodeAttr(ele, "ReSave", 0) != 0;
         x.ExecCond = Pubfunc.getNodeAttr(ele, "ExecCond", "");
@@ -729,11 +729,11 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         int rtfId = 0;
         // The filler field is resolved within the source rtId. Without an rtfName, the FillerRtfId
         // already on the object is kept.
-        if (!String.IsNullOrEmpty(x.FillerRtfFldName))
+        if (!String.IsNullOrEmpty(x.m_rtfName))
         {
-            rtfId = fldr.GetRtfIdByFieldName(
+            rtfId = fldr.GetRtfId(
                 Pubfunc.getNodeAttr(ele, "DTName", ""),
-                x.FillerRtfFldName, rtId);
+                x.m_rtfName, rtId);
             x.FillerRtfId = rtfId;
         }
 
@@ -748,7 +748,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
         foreach (XmlElement mannerEle in fillerele.ChildNodes)
         {
             fldName = Pubfunc.getNodeAttr(mannerEle, "FldName", "");
-            rtfId = fldr.GetRtfIdByFieldName(
+            rtfId = fldr.GetRtfId(
                 Pubfunc.getNodeAttr(mannerEle, "DTName", ""), fldName,
                 x.RtIdDest);
 

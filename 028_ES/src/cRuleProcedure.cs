@@ -63,7 +63,7 @@ public class cRuleProcedure : cRuleBase {
         get {
             string s = "T" + RttIdDest.ToString();
             if (DestTabStyle == CESEnum_TabStyle.cross) {
-                s += "_" + m_oFillManner.GetNumOfFillFormCols().ToString();
+                s += "_" + m_oFillManner.GetFirstHeadMarkIndex().ToString();
             }
             return s;
         }
@@ -105,8 +105,8 @@ public class cRuleProcedure : cRuleBase {
         }
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-        FillManner._ReplaceNameInContent(replaceDtName, replaceFldNames);
-        ParamSet._ReplaceNameInContent(replaceDtName, replaceFldNames);
+        FillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
+        ParamSet.ModifyInputExprForParaRef(replaceDtName, replaceFldNames);
 
         if (!string.IsNullOrEmpty(StartCondText)) {
             StartCondText = m_oExp.ChangeExpWithNewDtDfNames(replaceDtName, replaceFldNames, StartCondText);
@@ -208,7 +208,7 @@ public class cRuleProcedure : cRuleBase {
 
             if (!string.IsNullOrEmpty(ExecCond)) {
                 XmlNode execNode = root.AppendChild(m_xmllUtil.CreateElement("cond"));
-                execNode.InnerXml = _GetExecCondSpec(st, replaceDtName, replaceFldNames);
+                execNode.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
 
             return root.OuterXml;
@@ -398,7 +398,7 @@ public class cRuleProcedure : cRuleBase {
         specFldNode.SetAttribute("id", "0");
         specFldNode.SetAttribute("name", "rn");
         specRttNode.AppendChild(specFldNode);
-        if (DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetNumOfFillFormCols() == 0) {
+        if (DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetFirstHeadMarkIndex() == 0) {
             specFldNode = m_xmllUtil.CreateElement("f");
             specFldNode.SetAttribute("id", "0");
             specFldNode.SetAttribute("name", "cn");
@@ -484,7 +484,7 @@ public class cRuleProcedure : cRuleBase {
             if (string.IsNullOrEmpty(param.InputExpr)) {
                 continue;
             }
-            exp_DataType = DBHelper.DataType2BaseType(param.DbDataType);
+            exp_DataType = (ESRuleDataType)DBHelper.DataType2BaseType(param.DataTypeEn);
             if (!m_oExp.Verify(exp_DataType, param.InputExpr, ref cleanExp)) {
                 throw new ESUserInputException(m_oExp.ErrDescription);
             }
@@ -504,9 +504,9 @@ public class cRuleProcedure : cRuleBase {
 
             //sql 短变量范围
             SqlType = "select";
-            _getRangeForSqlVar(specFldNode, SqlType);
-            if (!ParamSet.HasSqlVarInSelect) {
-                ParamSet.HasSqlVarInSelect = _GetBoolWhetherHasRangeInSql(specFldNode);
+            Add2AllExpr_(specFldNode, SqlType);
+            if (!ParamSet.ReqCalcFill) {
+                ParamSet.ReqCalcFill = HasGroupByItem_(specFldNode);
             }
         }
     }
@@ -526,7 +526,7 @@ public class cRuleProcedure : cRuleBase {
 
         string sql = "";
         if (RuleType == Enum_RuleType.eRuleProcedureExec) {
-            if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure) {
+            if (SqlObjectInfo.Type == Enum_SqlObjectType.P) {
                 bool hasParams = ParamSet.Count > 0;
                 if (DBMSType2 == DBMSTypes.PostgreSQL) {
                     sql = string.Format("{{call {0} ({1})}}", SqlObjectInfo.Name, hasParams ? cRuleBase.cst_SysVar_Pro_Func_Params : "");
@@ -546,7 +546,7 @@ public class cRuleProcedure : cRuleBase {
             bool setNocountOff = false;
             string wrapSql = "";
             bool useWrapSql = false;
-            if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure) {
+            if (SqlObjectInfo.Type == Enum_SqlObjectType.P) {
                 setNocountOff = DBMSType2 == DBMSTypes.SqlServer;
                 useWrapSql = !(DBMSType2 == DBMSTypes.SqlServer);
                 string tmpFldSql = "";
@@ -705,7 +705,7 @@ public class cRuleProcedure : cRuleBase {
                     wrapSql = wrapSql.Replace("<<dropSql>>", "drop table if exists " + from[SqlObjectInfo.Alias]);
                 }
                 else {
-                    wrapSql = wrapSql.Replace("<<dropSql>>", SqlHelper.ToDynamicSql("drop table if exists " + from[SqlObjectInfo.Alias]));
+                    wrapSql = wrapSql.Replace("<<dropSql>>", SqlHelper.AddExecuteImmediate("drop table if exists " + from[SqlObjectInfo.Alias]));
                 }
                 sql = wrapSql;
             }
@@ -746,7 +746,7 @@ public class cRuleProcedure : cRuleBase {
             foreach (ESRuleQry_FillItem item in FillManner) {
                 item.ExprInSql = SqlObjectInfo.Alias + "." + item.Expr;
                 fldAlias = _getFillItemFldAlias(item);
-                if (DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetNumOfFillFormCols() != 0 || item.Op != Enum_RuleFillOp.esFillOpMatchWith) {
+                if (DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetFirstHeadMarkIndex() != 0 || item.Op != Enum_RuleFillOp.esFillOpMatchWith) {
                     select.Add(fldAlias, item.ExprInSql);
                 }
             }
@@ -801,7 +801,7 @@ public class cRuleProcedure : cRuleBase {
             where.Add(dummyExp);
         }
 
-        _getRangeForSqlVar(expOut, "where");
+        Add2AllExpr_(expOut, "where");
     }
     private void _getProcedureSelectAndExecSql_from(ref Dictionary<string, string> from) {
         bool hasParams = ParamSet.Count > 0;
@@ -828,7 +828,7 @@ public class cRuleProcedure : cRuleBase {
                 string.Format(sql, SqlObjectInfo.Name, hasParams ? cRuleBase.cst_SysVar_Pro_Func_Params : ""));
             return;
         }
-        if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure) {
+        if (SqlObjectInfo.Type == Enum_SqlObjectType.P) {
             from.Add(SqlObjectInfo.Alias,
                 DBMSType2 == DBMSTypes.SqlServer ? cRuleBase.cst_Tmp_ProcRecordsetTab : cRuleBase.cst_Tmp_ProcRecordsetTab_NotMS);
         }
@@ -840,11 +840,11 @@ public class cRuleProcedure : cRuleBase {
 
         string alias = getTabAlias_(enum_fromTableType.tbTempTable, RttIdDest, "");
         bool usesCn = false;
-        usesCn = DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetNumOfFillFormCols() == 0;
+        usesCn = DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetFirstHeadMarkIndex() == 0;
 
         string rnFld = alias + ".rn";
         select.Add("rn", rnFld);
-        if (FillManner.HasQuery_OnlyFillToFirstRecordBelonged || having.Count > 0) {
+        if (FillManner.HasAggregate || having.Count > 0) {
             groupBy.Add(rnFld);
         }
 
@@ -852,7 +852,7 @@ public class cRuleProcedure : cRuleBase {
         if (usesCn) {
             cnFld = alias + ".cn";
             select.Add("cn", cnFld);
-            if (FillManner.HasQuery_OnlyFillToFirstRecordBelonged || having.Count > 0) {
+            if (FillManner.HasAggregate || having.Count > 0) {
                 groupBy.Add(cnFld);
             }
         }
@@ -870,7 +870,7 @@ public class cRuleProcedure : cRuleBase {
                     _AddIsNull(item.BaseType, DBMSType2, ref fld);
                 }
                 cond = item.ExprInSql + "=" + fld;
-                if (item.OnlyFillToFirstRecordBelonged) {
+                if (item.Locked) {
                     if (!having.Contains(cond)) {
                         having.Add(cond);
                     }
@@ -885,20 +885,20 @@ public class cRuleProcedure : cRuleBase {
         }
     }
 
-    internal string _GetStartCondSpec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
+    internal string _TransStartCond2Spec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
         if (string.IsNullOrEmpty(StartCondText)) {
             return "";
         }
         string cond = StartCondText;
-        return _GetCondSpec(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
+        return GetConditonSpec_(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
     }
 
-    internal string _GetStopCondSpec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
+    internal string _TransStopCond2Spec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "") {
         if (string.IsNullOrEmpty(StopCondText)) {
             return "";
         }
         string cond = StopCondText;
-        return _GetCondSpec(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
+        return GetConditonSpec_(st, RtId, ref cond, Dts, replaceDtName, replaceFldNames, true);
     }
 
     public void MakeDesc() {
@@ -1059,10 +1059,10 @@ public class cRuleProcedure : cRuleBase {
         ruleNode.SetAttribute("DtNameDest", DtNameDest);
         ruleNode.SetAttribute("ExecCond", ExecCond);
         if (FillManner.Count > 0) {
-            ruleNode.AppendChild(FillManner.ToXml(doc));
+            ruleNode.AppendChild(FillManner.SaveManner(doc));
         }
         if (ParamSet.Count > 0) {
-            ruleNode.AppendChild(ParamSet.ToXml(doc));
+            ruleNode.AppendChild(ParamSet.Serialize(doc));
         }
         return ruleNode;
     }
@@ -1074,14 +1074,14 @@ public class cRuleProcedure : cRuleBase {
         if (ParamSet.Count == 0) {
             return "";
         }
-        bool tempIfAlreadyOpen = FillManner.Count == 0 && ParamSet.HasOutputParam();
+        bool tempIfAlreadyOpen = FillManner.Count == 0 && ParamSet.WhetherExistsOutput();
         string tmpFldSql = "";
         object paramValue;
         int fldIndex;
         foreach (ESRuleProcedure_Param param in ParamSet) {
             fldIndex = rs.TryGetFieldIndex(param.Name);
             if (fldIndex < 0) {
-                if (SqlObjectInfo.Type != Enum_SqlObjectType.Procedure) {
+                if (SqlObjectInfo.Type != Enum_SqlObjectType.P) {
                     if (DBMSType2 != DBMSTypes.SqlServer) {
                         string msg = ResourceExternal.LoadResString("87018", "未对参数 @ 指定填充方式");
                         ThrowError(ResourceExternal.ErrMsg(msg, new string[] { param.Name }));
@@ -1089,7 +1089,7 @@ public class cRuleProcedure : cRuleBase {
                     paramValue = "default";
                 }
                 else {
-                    paramValue = ParamSet.GetParamValue(param.Name);
+                    paramValue = ParamSet.GetPamaType(param.Name);
                 }
             }
             else if (rs.get_fieldType(fldIndex) == ESDataTypes.esMemo || rs.get_fieldType(fldIndex) == ESDataTypes.esString) {
@@ -1126,14 +1126,14 @@ public class cRuleProcedure : cRuleBase {
                 paramValue = rs.get_fieldsDouble(fldIndex, 0d);
             }
             else {
-                paramValue = SqlObjectInfo.Type != Enum_SqlObjectType.Procedure ? "default" : "";
+                paramValue = SqlObjectInfo.Type != Enum_SqlObjectType.P ? "default" : "";
             }
-            if (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure && tempIfAlreadyOpen) {
+            if (SqlObjectInfo.Type == Enum_SqlObjectType.P && tempIfAlreadyOpen) {
                 paramValue = string.Format((DBMSType2 == DBMSTypes.PostgreSQL || DBMSType2 == DBMSTypes.MySql ? "" : "set ") + "{0}={1};", param.Name, paramValue.ToString());
             }
             Pubfunc.f_appItemToList(paramValue.ToString(),
                 ref tmpFldSql,
-                (SqlObjectInfo.Type == Enum_SqlObjectType.Procedure && tempIfAlreadyOpen) ? "" : ",",
+                (SqlObjectInfo.Type == Enum_SqlObjectType.P && tempIfAlreadyOpen) ? "" : ",",
                 true);
         }
         return tmpFldSql;

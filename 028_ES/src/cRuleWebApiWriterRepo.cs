@@ -97,7 +97,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             rt.WebApiApiTIdDest = sbt.GetFldValue<int>("ApiTid", i);
             rt.TabType = (CESEnum_WebApiTabType)sbt.GetFldValue<int>("TabType", i);
             rt.WebApiFldName = sbt.GetFldValue<string>("FldName", i);
-            rt.WebApiTabName = sbt.GetFldValue<string>("TabName", i);
+            rt.m_sTabName = sbt.GetFldValue<string>("TabName", i);
             rt.BaseType = (CESEnum_BaseType)sbt.GetFldValue<int>("BaseType", i);
 
             // Keyed by the destination field id in text form.
@@ -127,7 +127,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
 
         // 保存规则约定到ES_RuleWebApiWriter表
         BOTable sbt = SubTable("ES_RuleWebApiWriter");
-        sbt.SetFldValue("RuleId", x.RuleId, x.OldRuleId, rowIdx);
+        sbt.SetFldValue("RuleId", x.RuleId, x.OldId, rowIdx);
 
         sbt.SetFldValue("WebApiIdDest", x.WebApiIdDest);
 
@@ -142,7 +142,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
         for (int i = 0; i < x.FillManner.Count; i++)
         {
             rt = x.FillManner.Item(i);
-            sbt.SetFldValue("RuleId", x.RuleId, x.OldRuleId, i);
+            sbt.SetFldValue("RuleId", x.RuleId, x.OldId, i);
             sbt.SetFldValue("RtfIdDest", rt.WebApiApiFIdDest, i);
             sbt.SetFldValue("Expr", rt.Expr, i);
 
@@ -189,7 +189,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             // Change marks are cleared only after a successful commit, so a failed save leaves x
             // still marked as changed.
             if (ret)
-                x.Clear_Modif();
+                x.__n280381b4c8703632d91e387f();
 
             return ret;
         }
@@ -323,7 +323,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
 
             bool ret = CommitTrans(ref flag);
             if (ret)
-                x.Clear_Modif();
+                x.__n280381b4c8703632d91e387f();
 
             return ret;
 
@@ -545,7 +545,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             fldName = Pubfunc.getNodeAttr(ele, "FldName", "");
             // baseType comes back through ref for each field. A result of 0 skips the entry
             // without an error.
-            int n = webs.def(rule.WebApiIdDest, Pubfunc.getNodeAttr(ele, "TabName", ""), fldName, ref baseType);
+            int n = webs.GetApiFId(rule.WebApiIdDest, Pubfunc.getNodeAttr(ele, "TabName", ""), fldName, ref baseType);
             if (n == 0)
             {
                 continue;

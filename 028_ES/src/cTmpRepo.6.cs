@@ -151,7 +151,7 @@ public partial class cTmpRepo : cBORepo
         FormState.Dts = dts;
         FormState.JoinCond = joinCond;
 
-        sp = FormState.asg(m_oConnState, kkGuid, clientGuid);
+        sp = FormState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
         if (string.IsNullOrEmpty(sp))
         {
             if (usage == Enum_esExpUseFor.esLockExp || usage == Enum_esExpUseFor.eslockDeleteExp)
@@ -242,7 +242,7 @@ public partial class cTmpRepo : cBORepo
                 frmState.Dts = dts;
                 frmState.JoinCond = joinCond;
 
-                sp = frmState.asg(m_oConnState, kkGuid, clientGuid);
+                sp = frmState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
                 if (string.IsNullOrEmpty(sp))
                 {
                     ThrowError(frmState.ErrInfo);
@@ -270,7 +270,7 @@ public partial class cTmpRepo : cBORepo
                 frmState.Dts = dts;
                 frmState.JoinCond = joinCond;
 
-                sp = frmState.asg(m_oConnState, kkGuid, clientGuid);
+                sp = frmState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
                 if (string.IsNullOrEmpty(sp))
                 {
                     ThrowError(frmState.ErrInfo);
@@ -297,7 +297,7 @@ public partial class cTmpRepo : cBORepo
                 frmState.Dts = dts;
                 frmState.JoinCond = joinCond;
 
-                sp = frmState.asg(m_oConnState, kkGuid, clientGuid);
+                sp = frmState._MakeRowForRuleSpec(m_oConnState, kkGuid, clientGuid);
                 if (string.IsNullOrEmpty(sp))
                 {
                     ThrowError(frmState.ErrInfo);
@@ -565,9 +565,9 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll(string rtNames = "", Int32 classId = 0, string rtIds = "", bool selectMainOnly = true)
     {
         ClearValuesAndFilter();
-        // Only table-type objects are templates. Every list method below filters by this type
+        // Only template objects (objRt) are templates. Every list method below filters by this type
         // first.
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         if (!string.IsNullOrEmpty(rtNames))
         {
             MainTable.SetFilterIn("ObjName", rtNames, false, ',');
@@ -591,7 +591,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             // Keyed by RtId. A duplicate RtId in the result throws.
             tmps.Add(tmp.RtId, tmp);
         }
@@ -657,7 +657,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll_WithWorkflow()
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
 
         BOTable tmpWf = SubTable("ES_WorkFlow");
         // The join to ES_WorkFlow with a non-empty RtId keeps only templates that have a workflow.
@@ -672,7 +672,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp.RtId, tmp);
         }
         return tmps;
@@ -693,7 +693,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll_HasData(int userId)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = SubTable("ES_v_TmpUserData");
         acl.SetFilter("UserId", userId, "=");
 
@@ -706,7 +706,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -715,7 +715,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll(int userId,int agentId=0, bool canFill = false, bool canDownLoad = false, bool initData = false)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
 
         BOTable acl = null;
         bool selMainOnly = true;
@@ -759,7 +759,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -782,7 +782,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -792,7 +792,7 @@ public partial class cTmpRepo : cBORepo
         bool U = false, bool D = false, string rtId="")
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = null;
         acl = SubTable("ES_v_TmpAclUser");
         acl.SetFilter("UserId", userId, "=");
@@ -826,7 +826,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -835,7 +835,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAllForDesigner(int userId, bool dgn = false, bool qry = false, bool rewrite = false, bool map = false, bool simple = false, bool withWorkflow = false)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = SubTable("ES_DesignAcl");
         acl.SetFilter("UserId", userId, "=");
         if (dgn)
@@ -873,7 +873,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -886,7 +886,7 @@ public partial class cTmpRepo : cBORepo
         BOTable tableUm = SubTable("ES_v_UserMenu");
         tableUm.SetFilter("UserId", userId, "=");
         tableUm.SetFilterIn("ItmType", "TR,TRWC,TRW", false, ',');
-        tableUm.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        tableUm.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
 
         if (!GetList(false,false,"",true, "ObjId,ObjName,RtId,ObjNo,FullName,Path,ClassId"))
         {
@@ -896,7 +896,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -912,7 +912,7 @@ public partial class cTmpRepo : cBORepo
     public cTmps GetAll_Cax(Int32 userId, int caxDocType)
     {
         ClearValuesAndFilter();
-        MainTable.SetFilter("ObjType", (int)Enum_ESObjType.eObjTable, "=");
+        MainTable.SetFilter("ObjType", (int)CESEnum_objType.objRt, "=");
         BOTable acl = null;
         acl = SubTable("ES_v_TmpAclUser");
         acl.SetFilter("UserId", userId, "=");
@@ -932,7 +932,7 @@ public partial class cTmpRepo : cBORepo
         cTmp tmp = null;
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
-            tmp = bct(i);
+            tmp = LoadTmp(i);
             tmps.Add(tmp);
         }
         return tmps;
@@ -978,7 +978,7 @@ public partial class cTmpRepo : cBORepo
     internal void MoveTmpPics(string rtId)
     {
         BOTable btmPic = SubTable("ES_TmpPic");
-        btmPic.kkWk = DBHelper.GetKKWkDir(m_oConnState);
+        btmPic.SourceFilePath = DBHelper.GetKKWkDir(m_oConnState);
         btmPic.ClearValuesAndFilter();
         btmPic.SetFilter("RtId", rtId);
 
@@ -999,7 +999,7 @@ public partial class cTmpRepo : cBORepo
             picNO = btmPic.GetFldValue<string>("PicNo", i);
             fileType = btmPic.GetFldValue<string>("FileType", i);
             sourcePath = (string)btmPic.GetFldSource("Img", i);
-            nweFilePath = btmPic.kkWk + Path.DirectorySeparatorChar + picNO + fileType;
+            nweFilePath = btmPic.SourceFilePath + Path.DirectorySeparatorChar + picNO + fileType;
 
             // A file already in the work folder is left in place. The copy and delete errors are
             // ignored, so the source is deleted even when the copy failed.

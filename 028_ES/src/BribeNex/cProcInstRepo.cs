@@ -22,7 +22,7 @@ using System.Web;
             RetSubWiIds = "";
             RetSubRcIds = "";
 
-            ESRtTables SRtTables = this._GetRtTableList(TmplTask.RtId);
+            ESRtTables SRtTables = this.gyk(TmplTask.RtId);
             ESRtTable MainRtTable = new ESRtTable();
             ESRtField TmpField = null;
             string FldList = "";
@@ -179,14 +179,14 @@ using System.Web;
             DBHelper.SetCol(ref _parObj, "rcId0", OldRcId, CLDBCommon.ESDataTypes.esString, false);
 
             string FldExpr = "";
-            ESRtTables SRtTables = this._GetRtTableList(RtIdList);
+            ESRtTables SRtTables = this.gyk(RtIdList);
             foreach (ESRtTable Rttb in SRtTables)
             {
                 // Only simple-format tables that already exist are copied field by field. Other
                 // table styles keep the rows of the new case as they are.
                 if (Rttb.Created && Rttb.Style == CESEnum_TabStyle.simple)
                 {
-                    Rttb.CreateWiTable(m_oDba.DBMSType, "", false);
+                    Rttb.GetExcuBOTable(m_oDba.DBMSType, "", false);
                     FldExpr = "";
                     foreach (ESRtField Rtf in Rttb.Fields)
                     {
@@ -242,7 +242,7 @@ using System.Web;
                     // Old case rows are removed, but never the row of NewRcId, even if NewRcId
                     // also appears in OldRcIds.
                     sql = "delete {0} where ExcelServerRcId<>? and ExcelServerRcId in ({1})";
-                    sql = string.Format(sql, Rttb.CaseTable.RefName(true), FldExpr4);
+                    sql = string.Format(sql, Rttb.RefName, FldExpr4);
                     m_oDba.ExecSql(ref sql, _parObj);
                 }
             }
@@ -299,7 +299,7 @@ using System.Web;
                         {
                             _dba = new ESUserRepo();
                             _dba.Connect(m_oConnState, "", "");
-                            Users = _dba.GetUsersByMask(WhichFld);
+                            Users = _dba.GetUserInfos(WhichFld);
                             _selfFldIdList = AtlScope.RtfIds;
                             SelfCondMean = AtlScope.RtfMeaning;
                             a_selfFldIdList = _selfFldIdList.Split(',');
@@ -324,9 +324,9 @@ using System.Web;
                 WiIds = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdWiId, DealAccountNum).Split(',');
                 for (i = 0; i < DealAccountNum; i++)
                 {
-                    CurWi = this.OprEvtNewWiAndCase(OpOperator, WtBefTask, WiIds[i], WhichWfId, BefWiId, TargetUserName, "",
+                    CurWi = this._CreateWi(OpOperator, WtBefTask, WiIds[i], WhichWfId, BefWiId, TargetUserName, "",
                         DateTime.MinValue, DateTime.MinValue, "", false, "", false);
-                    this.gxd.AddWorkItem(CurWi);
+                    this.gxd.addWi(CurWi);
                 }
                 if (WtBefTask.DataTrans.Count == 0)
                 {
@@ -339,12 +339,12 @@ using System.Web;
                 CLDBCommon.cESParams parObj = new CLDBCommon.cESParams();
                 if (ExistInDesc == true)
                 {
-                    sql = WtBefTask.DataTrans.GetSql(BefWiId);
+                    sql = WtBefTask.DataTrans.GenSqlToGetCopyData_Simple(BefWiId);
                     rs = m_oDba2Server.ExecQuery(sql, parObj, null);
                 }
                 else
                 {
-                    sql = WtBefTask.DataTrans.GetLocalSql(fqwiid);
+                    sql = WtBefTask.DataTrans.GenSqlToGetCopyData_Complex(fqwiid);
                     rs = m_oDba2Local.ExecQuery(sql, parObj, null);
                 }
                 if (rs.eof)
@@ -362,9 +362,9 @@ using System.Web;
 
                 DateTime DlDate = DateTime.MinValue;
                 DateTime RmdTime = DateTime.MinValue;
-                if (TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.nodl && TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.fldtime)
+                if (TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.noDeadline && TmplTask.DLType.IfDeadLine != CESEnum_wfdlType.fldtime)
                 {
-                    _CalcDlDate(TmplTask, ref DlDate, ref RmdTime, fqwiid);
+                    CalcDeadline(TmplTask, ref DlDate, ref RmdTime, fqwiid);
                 }
                 // 是接入点任务
                 bool IfCopyInFastWi = (TmplTask.TType == CESEnum_wfTaskType.InTask || TmplTask.TType == CESEnum_wfTaskType.startTask);
@@ -374,15 +374,15 @@ using System.Web;
                     // Only ordinary hand-ons add to the next task and user lists used by the save
                     // prompt. The user groups are separated by "|" so that _GetSavePrompt can pair
                     // each group with its task.
-                    Pubfunc.f_appItemToList(TmplTask.TName, ref gxo.NextTaskNames, ",", false);
-                    Pubfunc.f_appItemToList(WhichFld, ref gxo.NextOperators, ",", false);
-                    Pubfunc.f_appItemToList(WhichFld, ref gxo.NextUserIds, "|", false);
+                    Pubfunc.f_appItemToList(TmplTask.TName, ref gxo.Text1, ",", false);
+                    Pubfunc.f_appItemToList(WhichFld, ref gxo.Text2, ",", false);
+                    Pubfunc.f_appItemToList(WhichFld, ref gxo.Text3, "|", false);
                 }
                 #endregion
 
                 bool OnlyMainRtTable = IfCopyInFastWi;
                 // RtTable相关
-                ESRtTables SRtTables = this._GetRtTableList(WtBefTask.RtIdNew);
+                ESRtTables SRtTables = this.gyk(WtBefTask.RtIdNew);
                 ESRtTable WorkRtTable = null;
                 BOTable WorkBo = null;
                 BOTable WiBo = null;
@@ -392,7 +392,7 @@ using System.Web;
                 int MainRtTableId = 0;
                 // The key fields group the source records. Consecutive rows with the same key
                 // belong to one case.
-                string FldKeys = WtBefTask.DataTrans.GetKeyFlds(ref MainRtTableId);
+                string FldKeys = WtBefTask.DataTrans.GenSqlToApplyTranData(ref MainRtTableId);
                 string OldKeys = "", CurKeys = "", rcId = "", wiId = "";
                 string rcIdList = "", wiIdList = "";
                 string AllRcIds = "", AllWiIds = "";
@@ -401,7 +401,7 @@ using System.Web;
                 int CaseNum = 0;
                 string[] rcids = null;
                 string[] cids = null;
-                List<int> tempRttList = WtBefTask.DataTrans.RtTableIds;
+                List<int> tempRttList = WtBefTask.DataTrans.GetAllDistinctRttIdTos;
                 Dictionary<int, BOTable> BoCol = new Dictionary<int, BOTable>();
                 Dictionary<int, BOTable> WiBoCol = new Dictionary<int, BOTable>();
                 Dictionary<int, BOTable> mainBoCol = new Dictionary<int, BOTable>();
@@ -413,16 +413,16 @@ using System.Web;
                     if (WorkRtTable.Style != CESEnum_TabStyle.simple)
                         OnlySimpleCases = false;
 
-                    WorkBo = WorkRtTable.CreateWiTable(m_oDba.DBMSType, "", false);
+                    WorkBo = WorkRtTable.GetExcuBOTable(m_oDba.DBMSType, "", false);
                     WorkBo.JoinTrans(m_oDba2Server);
                     BoCol.Add(_id, WorkBo);
-                    WiBo = WorkRtTable.CreateWiTable(m_oDba.DBMSType, "_wi", false);
+                    WiBo = WorkRtTable.GetExcuBOTable(m_oDba.DBMSType, "_wi", false);
                     WiBo.JoinTrans(m_oDba2Server);
                     WiBoCol.Add(_id, WiBo);
 
                     if (OnlyMainRtTable == true)
                     {
-                        MainBo = WorkRtTable.CreateSrtTable();
+                        MainBo = WorkRtTable.GetBOTable();
                         MainBo.JoinTrans(m_oDba2Local);
                         mainBoCol.Add(_id, MainBo);
                     }
@@ -519,7 +519,7 @@ using System.Web;
                             RepCase.State = CESEnum_caseState.normal;
                             RepCase.Desc = CaseDesc;
                             this.gxe.AddCase(ref RepCase, false);
-                            NewWi = this.OprEvtNewWiAndCase(OpOperator, TmplTask, wiId, WhichWfId, rcId, WiIds[SelfAccCond], DestTasks[SelfAccCond],
+                            NewWi = this._CreateWi(OpOperator, TmplTask, wiId, WhichWfId, rcId, WiIds[SelfAccCond], DestTasks[SelfAccCond],
                                 DlDate, RmdTime, CaseDesc, false, "", true);
                             WorkRtTable = SRtTables.ItemById(MainRtTableId);
                             WorkBo = BoCol[MainRtTableId];
@@ -546,7 +546,7 @@ using System.Web;
                                     {
                                         DlDate = DateTime.MinValue;
                                         RmdTime = DateTime.MinValue;
-                                        _CalcDlDate(TmplTask, ref DlDate, ref RmdTime, FQWDTableName);
+                                        CalcDeadline(TmplTask, ref DlDate, ref RmdTime, FQWDTableName);
                                         NewWi.DlDate = DlDate;
                                         NewWi.RmdTime = RmdTime;
                                     }
@@ -559,7 +559,7 @@ using System.Web;
                             {
                                 _CreateWi_Notice(OpOperator, WtBefTask, ref NewWi, fqwiid, CaseDesc, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
                             }
-                            this.gxd.AddWorkItem(NewWi);
+                            this.gxd.addWi(NewWi);
 
                             //'插入回填数据
                             try
@@ -583,7 +583,7 @@ using System.Web;
                                 //---快速打开 ---------------------
                                 if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), DestTasks[SelfAccCond], ",") == true)
                                 {
-                                    Pubfunc.f_appItemToList(rcId + ":" + wiId, ref gxo.QuickOpenWis, ",", false);
+                                    Pubfunc.f_appItemToList(rcId + ":" + wiId, ref gxo.Text5, ",", false);
                                 }
                                 //---发邮件和短信
                                 if (TmplTask.IfSendSms == true || TmplTask.IfSendEmail == true || TmplTask.IfSendNews == true || TmplTask.IfSendWxAndDing == true)
@@ -687,14 +687,14 @@ using System.Web;
                 cWfTask SubTask = null;
                 foreach (fqwdHelper fqwh in FQWDHelper.Values)
                 {
-                    sSubTIds = this._GetNextJointTaskIds(fqwh.TableName, WtBefTask.RtIdNew, fqwh.RcId, fqwh.TId, Wf, false);
+                    sSubTIds = this.gyz(fqwh.TableName, WtBefTask.RtIdNew, fqwh.RcId, fqwh.TId, Wf, false);
                     if (string.IsNullOrEmpty(sSubTIds) == false)
                     {
                         aSubTIds = sSubTIds.Split(',');
                         CreateJointResById = true;
                         for (i = 0; i < aSubTIds.Length; i++)
                         {
-                            wiId = this._OprEvtNewWiOfTask(OpOperator, fqwh.RcId, fqwh.WiId, WhichWfId, int.Parse(aSubTIds[i]), Wf,
+                            wiId = this.createWorkItem4Task(OpOperator, fqwh.RcId, fqwh.WiId, WhichWfId, int.Parse(aSubTIds[i]), Wf,
                                 fqwh.TableName, fqwh.Operator, fqwh.Tag, TmplTask, !CreateJointResById);
                             SubTask = Wf.Tasks.ItemById(int.Parse(aSubTIds[i]));
                             if (SubTask.TType == CESEnum_wfTaskType.startTask || SubTask.TType == CESEnum_wfTaskType.normalTask)
@@ -706,7 +706,7 @@ using System.Web;
                             }
                             if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), DestTasks[i], ",") == true)
                             {
-                                Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref gxo.QuickOpenWis, ",", false);
+                                Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref gxo.Text5, ",", false);
                             }
                             Pubfunc.f_appItemToList(wiId, ref ZgdAccUids, ",", false);
                         }// for i
@@ -735,7 +735,7 @@ using System.Web;
 			ESRtField AtlField = null;
 			List<int> SrcFldIdList = new List<int>();
 			
-			SrcFldIdList = WfTask.DataTrans.GetSrcFldIds(RtTable.Id);
+			SrcFldIdList = WfTask.DataTrans.getFlds_rt_for_CurForm(RtTable.Id);
 			// A non-simple table with no mapped source fields gets no row at all. A simple table
 			// still receives auto numbers and system columns.
 			if (SrcFldIdList.Count == 0 && RtTable.Style != CESEnum_TabStyle.simple)
@@ -788,7 +788,7 @@ using System.Web;
 			    }
 			}
 			// b. 生成系统栏位值
-			List<int> LinkedFlds = RtTable.AutoIdFldIds;
+			List<int> LinkedFlds = RtTable.stdAutoIdFlds;
 			ESStdAutoId Std = null;
 			string StrId = "";
 			bool IfThisNeedNo = false;
@@ -852,7 +852,7 @@ using System.Web;
 			            else
 			            {
 			                _bindTo = rs.get_fields("F" + BindTo.BindRtfId.ToString(), "").ToString();
-			                this.gxg.Set_Bind_WfValue(AtlField.StdId, _bindTo, BindTo.PartId);
+			                this.gxg.setAutoIdStyle(AtlField.StdId, _bindTo, BindTo.PartId);
 			                if (string.IsNullOrEmpty(_bindTo))
 			                {
 			                    originalFldhasIssuedValue = true;
@@ -918,7 +918,7 @@ using System.Web;
 			int curRow = BoTable.RecordNum;
 			List<int> SrcFldIdList = new List<int>();
 			
-			SrcFldIdList = WfTask.DataTrans.GetSrcFldIds(RtTable.Id);
+			SrcFldIdList = WfTask.DataTrans.getFlds_rt_for_CurForm(RtTable.Id);
 			if (SrcFldIdList.Count == 0 && RtTable.Style != CESEnum_TabStyle.simple)
 			{
 			    return;
@@ -946,7 +946,7 @@ using System.Web;
             string Prompt = Wi.SavePrompt;
             if (Prompt.IndexOf("{vLastMask}") >= 0)
             {
-                Prompt = Prompt.Replace("{vLastMask}", this.gxd.GetLastTaskName(Wi.WiId));
+                Prompt = Prompt.Replace("{vLastMask}", this.gxd.getPrevTaskName(Wi.WiId));
             }
             if (Prompt.IndexOf("{vCurMask}") >= 0)
             {

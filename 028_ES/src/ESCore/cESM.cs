@@ -76,7 +76,7 @@ using Newtonsoft.Json;
             int ii = 0;
             BOTable rsBll = rttOfFld.GetBOTable();
             rsBll.Connect(localDba);
-            ESRtTables rtss = abx(repId);
+            ESRtTables rtss = GetRtTables(repId);
             while (!rsOfPara.eof)
             {
                 isValid = true;
@@ -283,7 +283,7 @@ using Newtonsoft.Json;
             String fileName, String path, int w = 102, int h = 126)
         {
             ClearErr();
-            ESRtTables rts = abx(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTable rt = rts.ItemById(rttId);
             ESRtField rtf = rt.Fields.ItemById(rtfId);
             String sql = "";
@@ -302,13 +302,13 @@ using Newtonsoft.Json;
                     if (fd.BindRtfId != 0)
                     {
                         Pubfunc.f_appItemToList(string.Format("T{0}.F{1} as F{1}", 
-                            fd.BindRttId, fd.BindRtfId), ref flds, ",", alreadyCommaSplited: false);
+                            fd.BindRttId, fd.BindRtfId), ref flds, ",", false);
                         if (fd.BindRttId != rt.Id)
                         {
 
-                            Pubfunc.f_appItemToList(string.Format(@"T{0}", fd.BindRttId), ref tbls, ",", alreadyCommaSplited: false);
+                            Pubfunc.f_appItemToList(string.Format(@"T{0}", fd.BindRttId), ref tbls, ",", false);
                             string oldCriteria = criteria;
-                            Pubfunc.f_appItemToList(string.Format(@"T{0}.kk=?", fd.BindRttId), ref criteria, " and ", alreadyCommaSplited: false);
+                            Pubfunc.f_appItemToList(string.Format(@"T{0}.kk=?", fd.BindRttId), ref criteria, " and ", false);
                             // The ? marks are positional, so the parameter count must match the
                             // number of kk conditions. A parameter is added only when the
                             // condition was actually appended, so a table bound twice adds
@@ -402,7 +402,7 @@ using Newtonsoft.Json;
         public bool DeletePicFromLocalDB(String kk, String rtId, int rttId, int rtfId, string replaceStr="")
         {
             ClearErr();
-            ESRtTables rts = abx(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTable rt = rts.ItemById(rttId);
             ESRtField rtf = rt.Fields.ItemById(rtfId);
             String sql = "";

@@ -145,7 +145,7 @@ namespace ESCore
             int i = 0;
             BOTable oSub = null;
             oSub = this.SubTable("ES_RuleNewWord");
-            oSub.SetFldValue("RuleId", obj.RuleId, obj.RuleIdOld, i);
+            oSub.SetFldValue("RuleId", obj.RuleId, obj.OldId, i);
             oSub.SetFldValue("RtIdDest", obj.RtIdDest, i, false, null, Enum_FldValueState.normal, true, false, true);
             // Stored as 1/0, matching how m_CurObj reads them back.
             oSub.SetFldValue("DistinctFromSelf", obj.DistinctFromSelf ? 1 : 0, i, false, null, Enum_FldValueState.normal, true, false, true);
@@ -156,7 +156,7 @@ namespace ESCore
             for (int j = 0; j < obj.FillManner.Count; j++)
             {
                 fill = obj.FillManner.Item(j);
-                oSub.SetFldValue("RuleId", obj.RuleId, obj.RuleIdOld, j);
+                oSub.SetFldValue("RuleId", obj.RuleId, obj.OldId, j);
                 oSub.SetFldValue("RtfIdDest", fill.RtfIdDest, j, false, null, Enum_FldValueState.normal, true, false, true);
                 oSub.SetFldValue("Expr", fill.Expr, j, false, null, Enum_FldValueState.normal, true, false, true);
                 oSub.SetFldValue("IfIndex", fill.IfIndex ? 1 : 0, j, false, null, Enum_FldValueState.normal, true, false, true);
@@ -212,7 +212,7 @@ namespace ESCore
                 {
                     // State is reset only after a successful commit, so a failed save leaves the
                     // object's state as it was.
-                    x.ResetState(); // 重置一下相关属性
+                    x.__n280381b4c8703632d91e387f(); // 重置一下相关属性
                 }
                 return ifSucc;
             }
@@ -349,7 +349,7 @@ namespace ESCore
                 bool ifSucc = this.CommitTrans(ref ifTrans);
                 if (ifSucc)
                 {
-                    x.ResetState();     // 设置为已经是数据中的旧值
+                    x.__n280381b4c8703632d91e387f();     // 设置为已经是数据中的旧值
                 }
 
                 return ifSucc;
@@ -391,7 +391,7 @@ namespace ESCore
                     MainTable.AddValue2Filter("RuleId", ids[i]);
                 }
                 // Only new-word rules are refreshed, even if other ids are listed.
-                MainTable.SetFilter("RuleType", (int)Enum_RuleType.NewWord, "=");
+                MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleNewWord, "=");
                 // 读取，读出的第一条记录即缺省为当前有效记录
                 bool ifget = GetList(true, false, "", false);
                 if (!ifget)
@@ -445,7 +445,7 @@ namespace ESCore
                 if (!containDisabled)
                 {
                     // Op is compared as text with "not like" against the disabled value.
-                    this.MainTable.SetFilter("Op", ((int)Enum_RuleOp.禁用).ToString(), "not like");
+                    this.MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
                 }
 
                 // 读取，读出的第一条记录即缺省为当前有效记录
@@ -570,7 +570,7 @@ namespace ESCore
             rule.RuleRemark = Pubfunc.getNodeAttr(XmlE, "RuleRemark"); 
             rule.RtNameDest = Pubfunc.getNodeAttr(XmlE, "RtNameDest");
             // The target type id comes from its name in the XML, not from an id.
-            rule.RtIdDest = rtRepo.GetRtIdByName(rule.RtNameDest);
+            rule.RtIdDest = rtRepo.getRtIdByName(rule.RtNameDest);
             ESRtFieldRepo fieldRepo = new ESRtFieldRepo();
             fieldRepo.Connect(m_oDba);
             int rtfIdDest = 0;

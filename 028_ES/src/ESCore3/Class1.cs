@@ -231,7 +231,7 @@ namespace ESCore3
 
             // Old values are refreshed only after a successful insert, so the next rename check
             // compares against the saved name.
-            tmpRmd.SaveOld();
+            tmpRmd.__n280381b4c8703632d91e387f();
         }
         private void Modify(cTmpRmd tmpRmd)
         {
@@ -704,7 +704,7 @@ namespace ESCore3
             }
         }
 
-        internal void AddAgentDetail(int agenUserId, int agentRightLevel, string tempIds)
+        internal void addRange(int agenUserId, int agentRightLevel, string tempIds)
         {
             if (this.m_AgentUsers == null)
             {
@@ -718,7 +718,7 @@ namespace ESCore3
             this.m_AgentUsers.AppendChild(detail);
         }
 
-        internal int AttachCount
+        internal int ruleCount
         {
             get
             {
@@ -732,12 +732,12 @@ namespace ESCore3
                 return this.m_AgentUsers.ChildNodes.Count;
             }
         }
-        internal XmlElement _xmlNode
+        internal XmlElement ruleArea
         {
             get
             {
                 // This returns the live element, so changes made through it show up in AgentUsers
-                // and AttachCount.
+                // and ruleCount.
                 return this.m_AgentUsers;
             }
         }

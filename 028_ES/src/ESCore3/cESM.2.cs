@@ -46,7 +46,7 @@ using System.Security.Cryptography;
                     {
                         // Only created tables get a table object. The Created check at the start
                         // of the sheet loop keeps the dictionary lookup below from missing.
-                        x = table.crj(dba.DBMSType);
+                        x = table.GetExcuBOTable(dba.DBMSType);
                         x.JoinTrans(this);
                         rttName2BO.Add(table.Name, x);
                     }
@@ -183,7 +183,7 @@ using System.Security.Cryptography;
                     rc.Filler = operId;
                     rc.State = 1;
 
-                    if (!rcR.rz(ref rc))
+                    if (!rcR.AddCase(ref rc))
                     {
                         ThrowError(rcR.ErrInfo);
                     }
@@ -322,7 +322,7 @@ using System.Security.Cryptography;
 
                 // Renames are applied after the save and inside the same transaction, so a failure
                 // here undoes the save as well.
-                if (modifyField) zv(dt.Name, oldName, strModifiedFlds, 0, "", 0, "");
+                if (modifyField) RedefineRules(dt.Name, oldName, strModifiedFlds, 0, "", 0, "");
 
                 return CommitTrans(ref transPending);
             }
@@ -515,7 +515,7 @@ using System.Security.Cryptography;
                     wiR.Connect(m_oConnState);
                     // The work item call may set ifReadOnly. Without a work item, the caller's
                     // value is used.
-                    if (!wiR.hiz(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
+                    if (!wiR.validWiOpen(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
                     {
                         ThrowError(wiR.ErrInfo);
                     }
@@ -572,7 +572,7 @@ using System.Security.Cryptography;
             {
                 ESUserRepo o = new ESUserRepo();
                 o.Connect(m_oConnState);
-                if (!o.efc(f.ScopeOfFpMatch, f.RtnTypeOnFpMatched, f.FldMeanForFpMatch, newCase, wiId, v, ref userIds, ref userTmps))
+                if (!o.getLoginUserList(f.ScopeOfFpMatch, f.RtnTypeOnFpMatched, f.FldMeanForFpMatch, newCase, wiId, v, ref userIds, ref userTmps))
                 {
                     SetErr(o.ErrInfo);
                     return false;
@@ -698,9 +698,9 @@ using System.Security.Cryptography;
                 // 如果模板与表格关系变了，需要重新生成模板的条码配置属性
                 if (ym.afi != rtId || ym.afo != tId)
                 {
-                    abg(rtId, tId);
+                    SetLockAndHiddenInf(rtId, tId);
                 }
-                ESRtTables rtts = abx(rtId);
+                ESRtTables rtts = GetRtTables(rtId);
 
                 // The input is ";"-separated entries of "table:fields". Unknown tables, and tables
                 // with id 0, are skipped.
@@ -750,7 +750,7 @@ using System.Security.Cryptography;
                     flds_ = flds.Split(new string[] { "||" }, StringSplitOptions.RemoveEmptyEntries);
 
                     //获取有special head 的报表表格ID串
-                    rtts = abx(rtId);
+                    rtts = GetRtTables(rtId);
                     string T_ids = "";
                     foreach (ESRtTable rtt in rtts)
                     {

@@ -90,7 +90,7 @@ namespace ESTypeDesign
 
             int row = 0;
             BOTable oTab = this.SubTable(ESCst.cst_SysTab_RuleDelDetail);
-            oTab.SetFldValue(ESCst.cst_FldName_RuleId, x.RuleId, x.RuleIdOld, row, null, Enum_FldValueState.normal, true, false);
+            oTab.SetFldValue(ESCst.cst_FldName_RuleId, x.RuleId, x.OldId, row, null, Enum_FldValueState.normal, true, false);
             oTab.SetFldValue("RtIdDest", x.RtIdDest, row, false);
             oTab.SetFldValue("DtIdDest", x.DtIdDest, row, false);
 
@@ -136,7 +136,7 @@ namespace ESTypeDesign
 
                 // DtNameDest is not stored by BOToTable_, so callers of Add must set it
                 // beforehand, as the import does.
-                if (!rp.TryCreateSysTempTableForRule(x.DtNameDest, 2))
+                if (!rp.CreateSpecialTable(x.DtNameDest, 2))
                 {
                     this.SetErr(rp.ErrInfo);
                     return false;
@@ -291,7 +291,7 @@ namespace ESTypeDesign
                     this.MainTable.AddValue2Filter(ESCst.cst_FldName_RuleId, rs[i]);
 
                 // Ids of rules of other types are left out.
-                this.MainTable.SetFilter(ESCst.cst_FldName_RuleType, (int)Enum_RuleType.DelDetail);
+                this.MainTable.SetFilter(ESCst.cst_FldName_RuleType, (int)Enum_RuleType.eRuleDelDetail);
                 if (!this.GetList(true, false, "", false, "", "", false))
                     return false;
 
@@ -338,7 +338,7 @@ namespace ESTypeDesign
                 // Disabled rules are dropped by a "not like" match of Op against the disabled
                 // value.
                 if (!containDisabled)
-                    this.MainTable.SetFilter(ESCst.cst_FldName_Op, ((int)Enum_RuleOp.disabled).ToString(), "not like");
+                    this.MainTable.SetFilter(ESCst.cst_FldName_Op, ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
 
                 // Null means the query failed. No matches give an empty collection.
                 if (!this.GetList(true, false, "", false, "", "", false))
@@ -397,7 +397,7 @@ namespace ESTypeDesign
             cTmpRepo r = new cTmpRepo();
             r.Connect(this.m_oDba);
             // The destination template is given by name in the file and resolved to its id here.
-            rx.RtIdDest = r.GetIdByName(rx.RtNameDest);
+            rx.RtIdDest = r.GetRtIdByName(rx.RtNameDest);
 
             rx.DtNameDest = Pubfunc.getNodeAttr(oRuleNode, "DtNameDest", "");
 

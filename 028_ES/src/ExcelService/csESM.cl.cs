@@ -22,15 +22,15 @@ using CLDBCommon;
             }
 
             string tmpPath;
-            // Pictures and links resolve against yu when it is set; recordList is only the
+            // Pictures and links resolve against the temp session key when it is set; recordList is only the
             // fallback path.
-            if (string.IsNullOrEmpty(yu))
+            if (string.IsNullOrEmpty(tmpSession.Key))
             {
                 tmpPath = recordList;
             }
             else
             {
-                tmpPath = yu;
+                tmpPath = tmpSession.Key;
             }
 
             String destRtId = r.RtIdDest;
@@ -47,7 +47,7 @@ using CLDBCommon;
                 tmpRepo.PrepareLocalTemplate(yn, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
                 yn.dgs();
             }
-            yq = getRtTables(destRtId);
+            yq = GetRtTables(destRtId);
 
             cRuleNewCase krr;
             // Rule definitions are cached in zd per rule id, so repeated calls for one rule read

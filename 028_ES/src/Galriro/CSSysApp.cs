@@ -162,7 +162,7 @@ namespace Galriro
             }
             if (MainTable.RecordNum == 0)
             {
-                SetErr(enumErr.not_found);
+                SetErr((int)enumErr.not_found);
                 return null;
             }
             GetBO_();
@@ -285,7 +285,7 @@ namespace Galriro
             {
                 this.MainTable.ClearFilter();
                 this.MainTable.SetFilter("ClassId", id);
-                bool b = Delete(SaveAgentAlso_Sub: true);
+                bool b = Delete(true);
 
                 return b;
 
@@ -304,7 +304,7 @@ namespace Galriro
 
             // Sorted by Level, then OrdNum, with the column names bracketed for the current
             // engine.
-            bool b = GetList(true, false, ("Level" + "," + "OrdNum").AddSquareBrackets(',', DBMSType2));
+            bool b = GetList(true, false, SqlHelper.AddSquareBrackets("Level" + "," + "OrdNum", ',', DBMSType2));
 
             if (!b)
             {
@@ -387,7 +387,7 @@ namespace Galriro
 
             if (!b)
             {
-                SetErr(enumErr.duplicate);
+                SetErr((int)enumErr.duplicate);
             }
 
             return b;

@@ -57,7 +57,7 @@ namespace ProcRules
                 string aby = "T" + FillManner.RttIdDest.ToString();
                 if (FillManner.DestTabStyle == CESEnum_TabStyle.cross)
                 {
-                    aby += "_" + FillManner.GetDestColId().ToString();
+                    aby += "_" + FillManner.GetFirstHeadMarkIndex().ToString();
                 }
                 return aby;
             }
@@ -121,8 +121,8 @@ namespace ProcRules
             }
             base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-            FillManner.ReplaceNames(replaceDtName, replaceFldNames);
-            FillMannerReq.ReplaceNames(replaceDtName, replaceFldNames);
+            FillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
+            FillMannerReq.m_replaceName(replaceDtName, replaceFldNames);
 
             if (!string.IsNullOrEmpty(ExecCondition))
             {
@@ -164,7 +164,7 @@ namespace ProcRules
             }
         }
 
-        internal string GetSpec(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             try
             {
@@ -436,7 +436,7 @@ namespace ProcRules
             oRtt.AppendChild(oFld);
             if (FillManner.DestTabStyle == CESEnum_TabStyle.cross)
             {
-                if (FillManner.GetDestColId() == 0)
+                if (FillManner.GetFirstHeadMarkIndex() == 0)
                 {
                     oFld = m_xmllUtil.CreateElement("f");
                     oFld.SetAttribute("id", "0");
@@ -539,7 +539,7 @@ namespace ProcRules
 
             // The cn column is needed only when the destination is cross style and has no fixed
             // column id.
-            bool isCross = FillManner.DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetDestColId() == 0;
+            bool isCross = FillManner.DestTabStyle == CESEnum_TabStyle.cross && FillManner.GetFirstHeadMarkIndex() == 0;
 
             string sRN = tableAlias + ".rn";
             oKeys0.Add("rn", sRN);         // 目标行号
@@ -569,11 +569,11 @@ namespace ProcRules
                     // With UseIsNull set, the destination column is wrapped so that null values
                     // still compare.
                     if (UseIsNull) _AddIsNull(oItem.BaseType, DBMSType2, ref scritL);
-                    scritE = oItem.ExprSql + "=" + scritL;
+                    scritE = oItem.ExprInSql + "=" + scritL;
                     // A unique match compares after grouping, so it goes into HAVING with its
                     // destination column in GROUP BY. A non-unique match filters rows in WHERE.
                     // Duplicate clauses are skipped.
-                    if (oItem.IsUnique)
+                    if (oItem.Locked)
                     {
                         if (!oColHavings.Contains(scritE)) oColHavings.Add(scritE);
                         if (!oColGroupBys.Contains(scritL)) oColGroupBys.Add(scritL);
@@ -623,19 +623,19 @@ namespace ProcRules
 
             foreach (ESRuleQry_FillItem oItem in FillManner)
             {
-                fieldType = oItem.Op != Enum_RuleFillOp.esFillOpSetFormula ? oItem.BaseType : CESEnum_BaseType.esBaseTypeString;
+                fieldType = (ClESRule.ESRuleDataType)(oItem.Op != Enum_RuleFillOp.esFillOpSetFormula ? oItem.BaseType : CESEnum_BaseType.esBaseTypeString);
                 if (!m_oExp.Verify(fieldType, oItem.Expr, ref scritSucc)) throw new ESUserInputException(m_oExp.ErrDescription);
                 if (!m_oExp.GetSpec(scritSucc, (int)DbType, ref expr, ref sBaseType, ref aspecs, false)) throw new ESUserInputException(m_oExp.ErrDescription);
 
                 // ExprSql stores the SQL text produced by GetSpec. _downOnlyFix later compares it
                 // against the destination field, so this step has to run before the match clauses
                 // are built.
-                oItem.ExprSql = sBaseType;
+                oItem.ExprInSql = sBaseType;
                 string sExpEscaped = _getOneKeyWithQuotaProc(oItem);
 
                 // In a cross destination with no fixed column, match fields are left out of the
                 // select list. The join on rn/cn added by _downOnlyFix stands in for them.
-                if (FillManner.DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetDestColId() != 0 || oItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
+                if (FillManner.DestTabStyle != CESEnum_TabStyle.cross || FillManner.GetFirstHeadMarkIndex() != 0 || oItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
                 {
                     oKeys0.Add(sExpEscaped, sBaseType);
                 }
@@ -647,16 +647,16 @@ namespace ProcRules
                 // call.
                 m_xmllUtil.LoadXml(expr);
                 ofld.AppendChild(m_xmllUtil.DocumentElement);
-                getExprMark(ofld, "select");
+                Add2AllExpr_(ofld, "select");
                 // Once any item reports an aggregate, HasAggregate stays true. Later items cannot
                 // clear it.
                 if (!FillManner.HasAggregate)
                 {
-                    FillManner.HasAggregate = getExprSpec_getHintDrop(ofld);
+                    FillManner.HasAggregate = HasGroupByItem_(ofld);
                 }
                 // Per-item ordering applies only when no dropdown ordering is set. A dropdown
                 // order replaces the item orders completely.
-                if (string.IsNullOrEmpty(FillManner.DropdownOrdBy) && oItem.Ord != CESEnum_OrdType.cstNon)
+                if (string.IsNullOrEmpty(FillManner.DropdownOrdBy) && oItem.Ord != CESEnum_OrdType.eOrderByNone)
                 {
                     oColOrderBys.Add(sExpEscaped + (oItem.Ord == CESEnum_OrdType.eOrderByDesc ? " desc " : ""));
                 }
@@ -666,7 +666,7 @@ namespace ProcRules
             {
                 if (!string.IsNullOrEmpty(FillManner.DropdownOrdBy))
                 {
-                    fieldType = _getFldBaseType(FillManner.DropdownOrdBy);
+                    fieldType = (ClESRule.ESRuleDataType)(_getFldBaseType(FillManner.DropdownOrdBy));
                     if (!m_oExp.Verify(fieldType, FillManner.DropdownOrdBy, ref scritSucc)) throw new ESUserInputException(m_oExp.ErrDescription);
                     if (!m_oExp.GetSpec(scritSucc, (int)DbType, ref expr, ref sBaseType, ref aspecs, false)) throw new ESUserInputException(m_oExp.ErrDescription);
 
@@ -711,7 +711,7 @@ namespace ProcRules
             // list.
             if (!string.IsNullOrEmpty(s1)) aColN0.Add(s1);
             if (!string.IsNullOrEmpty(s2)) aColN1.Add(s2);
-            getExprMark(s0, "where");
+            Add2AllExpr_(s0, "where");
         }
 
         // 2019-03-08本方法用于增添父子数据表之间的实际关系数据，解决悬挂问题
@@ -742,34 +742,34 @@ namespace ProcRules
             }
             if (!string.IsNullOrEmpty(s1)) aColN0.Add(s1);
             if (!string.IsNullOrEmpty(s2)) aColN1.Add(s2);
-            getExprMark(s0, "where");
+            Add2AllExpr_(s0, "where");
         }
 
         #endregion
 
         #region 【2、运行时取sql】
 
-        internal string GetSql_ExecCond(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenExecConSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             // Each condition getter returns "" when its text is empty, so callers can use "" to
             // mean no condition.
             if (string.IsNullOrEmpty(ExecCondition)) return "";
             string s = ExecCondition;
-            return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
+            return GetConditonSpec_(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
-        internal string GetSql_StartCond(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenStartCondSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             if (string.IsNullOrEmpty(StartCondText)) return "";
             string s = StartCondText;
-            return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
+            return GetConditonSpec_(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
-        internal string GetSql_StopCond(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
+        internal string GenStopCondSpec_(CESTypeConnState st, string replaceDtName = "", string replaceFldNames = "")
         {
             if (string.IsNullOrEmpty(StopCondText)) return "";
             string s = StopCondText;
-            return _getSql(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
+            return GetConditonSpec_(st, RtId, ref s, Dts, replaceDtName, replaceFldNames, true);
         }
 
         #endregion
@@ -821,7 +821,7 @@ namespace ProcRules
                 // Request keys are "F" plus the target API field id. A repeated field id would
                 // make Add throw.
                 sApiKey = "F" + oItem.WebApiApiFIdDest.ToString();
-                _ParseExpression(ref m_oAllExpr, oItem.Expr, oItem.BaseType, ref sBaseType, ref bIsNullSQL, ref oExp_1, "");
+                _ParseExpression(ref m_oAllExpr, oItem.Expr, (ClESRule.ESRuleDataType)oItem.BaseType, ref sBaseType, ref bIsNullSQL, ref oExp_1, "");
                 oFld = m_xmllUtil.CreateElement("fld");
                 oFld.SetAttribute("baseType", ((int)oItem.BaseType).ToString());
                 oFld.SetAttribute("expr", oItem.Expr);
@@ -829,7 +829,7 @@ namespace ProcRules
                 oFld.SetAttribute("fldName", oItem.WebApiFldName);
                 oFld.SetAttribute("finalSql", sBaseType);
                 oFld.AppendChild(oExp_1);
-                getExprMark(oFld, "select");
+                Add2AllExpr_(oFld, "select");
                 oUpSideKeys.Add(sApiKey, sBaseType);
             }
         }
@@ -944,8 +944,8 @@ namespace ProcRules
 
             r.SetAttribute("WebApiNameDest", WebApiNameDest);
 
-            r.AppendChild(FillManner.GetSpec_Save(anu));
-            r.AppendChild(FillMannerReq.GetSpec_Save(anu));
+            r.AppendChild(FillManner.SaveManner(anu));
+            r.AppendChild(FillMannerReq.m_SaveXml(anu));
             return r;
         }
     }

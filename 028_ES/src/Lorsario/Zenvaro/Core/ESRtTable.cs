@@ -103,6 +103,10 @@ namespace Lorsario.Zenvaro.Core
         {
             get { return DT.RefName(true); }
         }
+        /// <summary>The RefName column of the table's view row, as read.</summary>
+        internal string DbRefName = "";
+        /// <summary>SupportTrans of the table's view row: the useTrans its BOTable writes pass on.</summary>
+        internal int SupportTrans;
         public bool Created
         {
             get { return DT.Created; }
@@ -368,7 +372,7 @@ namespace Lorsario.Zenvaro.Core
             bool bChanged = false;
             foreach (ESRtField _fld in Fields)
             {
-                if (_fld.IsPk || _fld._fld_0.IsPk_0)
+                if (_fld.IsPk || _fld._DBField.IsPk_0)
                 {
                     if (_fld.IsPk)
                     {
@@ -377,7 +381,7 @@ namespace Lorsario.Zenvaro.Core
                     // A table counts as changed when a field gains or loses its key flag, or a key
                     // field's InnerType differs from InnerType_0. A table not yet created never
                     // reports a change, and pkflds is only written when a change is found.
-                    if (!(_fld.IsPk && _fld._fld_0.IsPk_0) || _fld.InnerType != _fld._fld_0.InnerType_0)
+                    if (!(_fld.IsPk && _fld._DBField.IsPk_0) || _fld.InnerType != _fld._DBField.InnerType_0)
                     {
                         bChanged = true;
                     }

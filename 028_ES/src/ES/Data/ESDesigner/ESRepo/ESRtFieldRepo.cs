@@ -692,7 +692,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     }
                     // The links of the current field are compiled into one expression. References
                     // are then replaced under this RtfId.
-                    opCondSpec = fldLinks.clq(this.m_oConnState, curRtId, curRtfId, ref relaTables, RtId, UserName);
+                    opCondSpec = fldLinks.GetOpCondSpec(this.m_oConnState, curRtId, curRtfId, ref relaTables, RtId, UserName);
                     if (!oExp.SetDataRef(Enum_DataRef_RefType.eRefInOpCond, curRtfId.ToString(), relaTables.RelaRtts, relaTables.RelaRtfs, relaTables.RelaDataTables, relaTables.RelaDataFields, ""))
                     {
                         this.ThrowError(oExp.ErrInfo);
@@ -904,7 +904,7 @@ namespace ES.Data.ESDesigner.ESRepo
                         this.ThrowError(string.Format("List {0} is not bind on field {1}", lst.Name, cfg.Name));                      
                     }
 
-                    lst.dne(this.m_oConnState, rtId, foundStd.StdFilter);
+                    lst.ValidateAllDesigners_(this.m_oConnState, rtId, foundStd.StdFilter);
                     foundStd.StdFilterSpec = lst.ExpSpec;
                     foundStd.ListGrpSpec = lst.GrpSpec;
                     if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, lst.Id.ToString(), lst.hmf.RelaRtts, lst.hmf.RelaRtfs,
@@ -1006,7 +1006,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 rtTable.Fields.Add(findFld.Name, findFld, findFld.Id);
             }
 
-            rtTable.cqz();
+            rtTable.SetGrpFields();
         }
         /// <summary>
         /// 获取指定nTables的所有字段
@@ -1095,7 +1095,7 @@ namespace ES.Data.ESDesigner.ESRepo
             for (int i = 0; i < nTables.Count; i++)
             {
                 findTable = nTables.Item(i);
-                findTable.cqz();
+                findTable.SetGrpFields();
             }
         }
         /// <summary>
@@ -1731,7 +1731,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 // Links are compiled into OpCondSpecLinkRt, and references are registered under
                 // eRefInOpCondRtLink. Template links also register eRefInRtLink references for the
                 // field and table on the left side of each LinkPara.
-                x.OpCondSpecLinkRt = x.FldLinks.clq(this.m_oConnState, x.RtId, x.Id, ref relation, "", "");
+                x.OpCondSpecLinkRt = x.FldLinks.GetOpCondSpec(this.m_oConnState, x.RtId, x.Id, ref relation, "", "");
 
                 if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink, x.Id.ToString(), relation.RelaRtts, relation.RelaRtfs, relation.RelaDataTables, relation.RelaDataFields, ""))
                 {
@@ -2050,7 +2050,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     fl.LinkRtName = Pubfunc.getNodeAttr(e, "LinkRtName", "");
                     // The template name is resolved to an id. An unresolved name downgrades the
                     // whole field to enolink, but the remaining links are still read.
-                    fl.LinkRtId = tmpRepo.beg(fl.LinkRtName);
+                    fl.LinkRtId = tmpRepo.GetRtIdByName(fl.LinkRtName);
                     if (string.IsNullOrEmpty(fl.LinkRtId))
                     {
                         x.LinkType = Enum_LinkType.enolink;
@@ -2328,12 +2328,12 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.stdAutoId:
                         ESStdAutoIdRepo oIdRepo = new ESStdAutoIdRepo();
                         oIdRepo.Connect(this.m_oConnState);
-                        stdId = oIdRepo.dli(stdE, stdName, ref idGen);
+                        stdId = oIdRepo.ImportOneIdNode(stdE, stdName, ref idGen);
                         break;
                     case CESEnum_StdType.stdDropdown:
                         ESStdDropdownRepo oDropdownRepo = new ESStdDropdownRepo();
                         oDropdownRepo.Connect(this.m_oConnState);
-                        stdId = oDropdownRepo.dmk(stdE, stdName);
+                        stdId = oDropdownRepo.ImportFromXml(stdE, stdName);
                         if (stdId == 0)
                         {
                             SetErr(oDropdownRepo.ErrInfo);
@@ -2343,7 +2343,7 @@ namespace ES.Data.ESDesigner.ESRepo
 
                         ESStdListRepo oListRepo = new ESStdListRepo();
                         oListRepo.Connect(this.m_oConnState);
-                        stdId = oListRepo.dnt(stdE, stdName, ref oCwList);
+                        stdId = oListRepo.f_impStdListFromXml(stdE, stdName, ref oCwList);
                         if (stdId == 0)
                         {
                             SetErr(oListRepo.ErrInfo);
@@ -2361,7 +2361,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.std2dBarcode:
                         ESStd2dBarCodeRepo barcodeRepo = new ESStd2dBarCodeRepo();
                         barcodeRepo.Connect(this.m_oConnState);
-                        stdId = barcodeRepo.djh(stdE, stdCfg, stdName);
+                        stdId = barcodeRepo.GetIdForImport(stdE, stdCfg, stdName);
                         if (stdId == 0)
                         {
                             SetErr(barcodeRepo.ErrInfo);
@@ -2386,7 +2386,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.stdFormControl://通用窗体										
                         ESStdFormControlRepo oFCRepo = new ESStdFormControlRepo();
                         oFCRepo.Connect(this.m_oConnState);
-                        stdId = oFCRepo.dmy(stdE, stdName);
+                        stdId = oFCRepo.DesignStdFormControl_FromXmlNode(stdE, stdName);
                         if (stdId == 0)
                         {
                             SetErr(oFCRepo.ErrInfo);
@@ -2491,7 +2491,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 {
                     cTmpRepo oXfnRepo = new cTmpRepo();
                     oXfnRepo.Connect(this.m_oDba);
-                    oCurFld.LinkRtId = oXfnRepo.beg(oCurFld.LinkRtName);
+                    oCurFld.LinkRtId = oXfnRepo.GetRtIdByName(oCurFld.LinkRtName);
                 }
 
                 if (isOldStdStru)
@@ -2785,7 +2785,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 oExp.JoinTrans(this.m_oDba);
                 // The reference check runs before the transaction starts. A field still referenced
                 // aborts the call with nothing deleted.
-                if (!oExp.cex(Enum_DataRef_ObjType.eObjIsRF, fIDs, false, false))
+                if (!oExp.CanDelete_(ESCore3.Enum_DataRef_ObjType.eObjIsRF, fIDs, false, false))
                 {
                     this.ThrowError(oExp.ErrInfo);
                 }
@@ -2836,14 +2836,14 @@ namespace ES.Data.ESDesigner.ESRepo
                             FldId = int.Parse(Ids[i]);
                             if (f.IdxFlds.ContainsId(FldId))
                             {
-                                f.cfn(FldId);
+                                f.RemoveFldId(FldId);
                                 R = true;
                             }
                         }
 
                         if (R)
                         {
-                            oIndexOper.cft(f, null);
+                            oIndexOper.CreateIdx(f, null);
                         }
                     }
 
@@ -2868,9 +2868,9 @@ namespace ES.Data.ESDesigner.ESRepo
                     {
                         // The same column list is dropped from the table and from its _wi and _bak
                         // copies.
-                        DBHelper.gnb(m_oDba, tName, dbFields);
-                        DBHelper.gnb(m_oDba, tName + "_wi", dbFields);
-                        DBHelper.gnb(m_oDba, tName + "_bak", dbFields);
+                        DBHelper.DropFlds(m_oDba, tName, dbFields);
+                        DBHelper.DropFlds(m_oDba, tName + "_wi", dbFields);
+                        DBHelper.DropFlds(m_oDba, tName + "_bak", dbFields);
                     }
                 }
 
@@ -3236,7 +3236,7 @@ namespace ES.Data.ESDesigner.ESRepo
             oRql.RuleType = Enum_RuleType.eRuleQrySimple;
             // Cond is passed by ref and may come back rewritten. An empty spec means compilation
             // failed, and the query's error is thrown.
-            string spec = oRql.aqm(this.st, Fld.RtId, Fld.RttId, ref Fld.NotNullCond.Cond, "", UserName, BuId);
+            string spec = oRql.GetNotNullConditonSpec_(this.st, Fld.RtId, Fld.RttId, ref Fld.NotNullCond.Cond, "", UserName, BuId);
             if (string.IsNullOrEmpty(spec))
             {
                 this.ThrowError(oRql.ErrInfo);
@@ -3400,7 +3400,7 @@ namespace ES.Data.ESDesigner.ESRepo
                             ESDBFieldRepo oDbFldOper = new ESDBFieldRepo();
                             oDbFldOper.JoinTrans(this);
                             ESDBField dbFld = f.DBField;
-                            oDbFldOper.chb(dbFld, "DataEncrypt,DataDecrypt");
+                            oDbFldOper.UpdateOneField(dbFld, "DataEncrypt,DataDecrypt");
                             
                             this.CommitTrans(ref transStarted);
                         }
@@ -3873,7 +3873,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     }
                     if (Pubfunc.f_itemExists(Flds[i], encFlds, ","))
                     {
-                        oTmpTable.om(Flds[i], value);
+                        oTmpTable.CheckFldLen(Flds[i], value);
                     }
                     insParams.SetText(i, Flds[i], value.ToString());
                 }

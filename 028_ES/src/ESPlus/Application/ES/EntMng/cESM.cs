@@ -37,7 +37,7 @@ using ESBasic;
                 {
                     foreach (ESDBIndex idx in idxs)
                     {
-                        oIdxRepo.cfu(idx);
+                        oIdxRepo.DropIdx(idx);
                     }
                 }
 
@@ -72,7 +72,7 @@ using ESBasic;
                         {
                             idx.IdxFlds.ItemById(f.BaseFldId).FldName = f.Name;
                         }
-                        oIdxRepo.cft(idx, null);
+                        oIdxRepo.CreateIdx(idx, null);
                     }
                 }
 
@@ -146,7 +146,7 @@ using ESBasic;
                         string fldExp = SqlHelper.AddSquareBrackets(f.DtName, m_oDba.DBMSType) + "." + SqlHelper.AddSquareBrackets(f.Name, m_oDba.DBMSType);
                         bool referenced = false;
 
-                        IESRecordset rs = oRefRepo.cfa(m_oDba, f.Id + ":" + f.BaseFldId, false);
+                        IESRecordset rs = oRefRepo.getRefInfo_(m_oDba, f.Id + ":" + f.BaseFldId, false);
                         while (!rs.eof)
                         {
                             Enum_DataRef_RefType refType = (Enum_DataRef_RefType)rs.get_fieldsInt("RefType", 0);
@@ -222,7 +222,7 @@ using ESBasic;
                 zj.cak();
                 foreach (ESRtField f in picFlds)
                 {
-                    zj.caf(f, true);
+                    zj.AddDelCases(f, true);
                 }
 
                 ESDBIndexs idxs = new ESDBIndexs();
@@ -237,7 +237,7 @@ using ESBasic;
                     }
                     foreach (ESDBIndex idx in idxs)
                     {
-                        oIdxRepo.cfu(idx);
+                        oIdxRepo.DropIdx(idx);
                     }
                 }
 
@@ -261,7 +261,7 @@ using ESBasic;
                                 idx.IdxFlds.ItemById(f.BaseFldId).FldName = f.Name;
                             }
                         }
-                        oIdxRepo.cft(idx, null);
+                        oIdxRepo.CreateIdx(idx, null);
                     }
                 }
 
@@ -305,14 +305,14 @@ using ESBasic;
                     }
                 }
 
-                zj.cai();
+                zj.EndBatch();
 
                 return bCommited;
             }
             catch (Exception ex)
             {
                 SetErr("Error in ESM.SaveFlds: " + ex.Message, CESEnum_ErrType.Customed, "");
-                zj.caj();
+                zj.ClearBatch();
                 return false;
             }
             finally
@@ -382,7 +382,7 @@ using ESBasic;
                 ESRtTableRepo oTabRepo = new ESRtTableRepo();
                 oTabRepo.JoinTrans(m_oDba);
 
-                if (!oTabRepo.cth(ref echoMsg, dtSheet, fldRng, rtId))
+                if (!oTabRepo.RefreshDtRng_(ref echoMsg, dtSheet, fldRng, rtId))
                 {
                     ThrowError(oTabRepo.ErrInfo);
                 }
@@ -416,14 +416,14 @@ using ESBasic;
             ClearErr();
             cTmpRepo oRepo = new cTmpRepo();
             oRepo.Connect(m_oDba);
-            if (!oRepo.bde(rtId, shXml))
+            if (!oRepo.SaveSheets(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
                 return false;
             }
 
             oRepo.Connect(localDba);
-            if (!oRepo.bde(rtId, shXml))
+            if (!oRepo.SaveSheets(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
                 return false;
@@ -474,7 +474,7 @@ using ESBasic;
             ref bool logoutAfterCommit, int userId = 0, string fromRcId = "", bool onlyShowCompletedFlds = false)
         {
             ClearErr();
-            BuildWfRef();
+            adb();
             ClearLockAndHiddenInf();
 
             bool bTrans = false;
@@ -524,7 +524,7 @@ using ESBasic;
 
                 if (m_oConnState.loginInfo.appNo == 2 && m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
-                    oTmpRepo.bdu(rtId);
+                    oTmpRepo.MoveTmpPics(rtId);
                 }
 
                 BeginTrans(ref bTrans);
@@ -575,10 +575,10 @@ using ESBasic;
                 if (!string.IsNullOrEmpty(ym.afj))
                 {
                     //一定要在完成所有的数据拷贝后再执行计算器否则公式中对相关字段引用的值不对.
-                    CopyByMarking(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
+                    abk(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
-                SetBarcodeParams(rtId, kk);
+                abp(rtId, kk);
 
 
                 lockFlds = this.GetLockedFlds(rtId, ym.afj);
@@ -720,7 +720,7 @@ using ESBasic;
 
             if (isHypo)
             {
-                b = oRepo.rz(ref oRc, immediate, oUser.UserId, oUser.UserName);
+                b = oRepo.AddCase(ref oRc, immediate, oUser.UserId, oUser.UserName);
             }
             else
             {

@@ -1,3 +1,4 @@
+using ProcRules;
 #region
 
 using System;
@@ -260,7 +261,7 @@ namespace me.es.server.RuleReader2
             // Id_0 and RuleName_0 keep the stored key values. setBO_toDR passes them next to the
             // current RuleId and RuleName, so they must match what is in the database whenever an
             // existing rule is saved.
-            zfrbo.Id_0 = zfrbo.RuleId;
+            zfrbo.OldId = zfrbo.RuleId;
 
             zfrbo.RtId = MainTable.GetFldValue<string>("RtId", rowIdx);
             zfrbo.RuleName = MainTable.GetFldValue<string>("RuleName", rowIdx);
@@ -421,7 +422,7 @@ namespace me.es.server.RuleReader2
                 fid.WebApiApiTIdDest = dt.GetFldValue<int>("ApiTid", i);
                 fid.TabType = (CESEnum_WebApiTabType)dt.GetFldValue<int>("TabType", i);
                 fid.WebApiFldName = dt.GetFldValue<string>("FldName", i);
-                fid.TabName = dt.GetFldValue<string>("TabName", i);
+                fid.m_sTabName = dt.GetFldValue<string>("TabName", i);
                 fid.BaseType = (CESEnum_BaseType)dt.GetFldValue<int>("BaseType", i);
                 // The key is the web API field id as text, so field 42 is stored under "42".
                 w.FillMannerReq.Add(fid.WebApiApiFIdDest.ToString(), fid, fid.WebApiApiFIdDest);
@@ -442,7 +443,7 @@ namespace me.es.server.RuleReader2
             // below start again at index 0 and the tables hold only this rule.
             ClearValues();
             int rowIdx = 0;
-            MainTable.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.Id_0, rowIdx, null);
+            MainTable.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.OldId, rowIdx, null);
             MainTable.SetFldValue("RtId", zfrbo.RtId, zfrbo.RtId, rowIdx, null);
             MainTable.SetFldValue("RuleName", zfrbo.RuleName, zfrbo.RuleName_0, rowIdx, null);
 
@@ -489,7 +490,7 @@ namespace me.es.server.RuleReader2
 
             //query
             dt = SubTable("ES_RuleWebApiReader");
-            dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.Id_0, rowIdx, null);
+            dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.OldId, rowIdx, null);
             dt.SetFldValue("RttIdDest", zfrbo.FillManner.RttIdDest, rowIdx, false, null);
             dt.SetFldValue("WebApiIdDest", zfrbo.WebApiIdDest, rowIdx, false, null);
             dt.SetFldValue("SDts", zfrbo.Dts, rowIdx, false, null);
@@ -597,7 +598,7 @@ namespace me.es.server.RuleReader2
             for (int i = 0; i < zfrbo.FillMannerReq.Count; i++)
             {
                 rfa = zfrbo.FillMannerReq.Item(i);
-                dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.Id_0, i, null);
+                dt.SetFldValue("RuleId", zfrbo.RuleId, zfrbo.OldId, i, null);
                 dt.SetFldValue("RtfIdDest", rfa.WebApiApiFIdDest, i, false, null);
                 dt.SetFldValue("Expr", rfa.Expr, i, false, null);
             }
@@ -971,7 +972,7 @@ namespace me.es.server.RuleReader2
                     MainTable.AddValue2Filter("RuleId", rs[i]);
 
                 //然后是设置其他条件
-                MainTable.SetFilter("RuleType", (int)Enum_RuleType.WebApiReader);
+                MainTable.SetFilter("RuleType", (int)Enum_RuleType.eRuleWebApiReader);
                 // Only WebApiReader rules are loaded, so ids of other rule types are skipped
                 // without error.
                 if (!GetList(true))
@@ -1029,7 +1030,7 @@ namespace me.es.server.RuleReader2
                 // Op is compared as text: rules whose Op matches the numeric value of Disabled are
                 // left out unless containDisabled is set.
                 if (!containDisabled)
-                    MainTable.SetFilter("Op", ((int)Enum_RuleOp.Disabled).ToString(), "not like");
+                    MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(), "not like");
 
                 if (!GetList(true))
                     return null;
@@ -1164,7 +1165,7 @@ namespace me.es.server.RuleReader2
             //根据Dest设置查找是否存在
             ESRtTableRepo rr = new ESRtTableRepo();
             rr.Connect(m_oDba);
-            ESRtTable rt = rr.GetOneByName(rtId, fr.FillManner.DtNameDest);
+            ESRtTable rt = rr.GetBO_onRtIdRttName(rtId, fr.FillManner.DtNameDest);
             // If the target table named by DtNameDest is not found under rtId, the import stops
             // with rr's error before anything is saved.
             if (rt == null)
@@ -1242,7 +1243,7 @@ namespace me.es.server.RuleReader2
             {
                 fldName = Pubfunc.getNodeAttr(e, "FldName", "");
 
-                int fid = webApis.GetFldIdByName(fr.WebApiIdDest, Pubfunc.getNodeAttr(e, "TabName", ""), fldName, ref bt);
+                int fid = webApis.GetApiFId(fr.WebApiIdDest, Pubfunc.getNodeAttr(e, "TabName", ""), fldName, ref bt);
                 // An id of 0 means the field was not found under this API and TabName, and the
                 // item is dropped.
                 if (fid == 0)
