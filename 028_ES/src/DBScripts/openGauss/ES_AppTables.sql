@@ -2720,6 +2720,26 @@ create table if not exists ES_DeptAddProp (
     primary key (DeptId)
 )
 ;
+create table if not exists ES_CaseLocation (
+    RcId varchar(20),
+    RtfId int,
+    RowIndex int,
+    Name varchar,
+    Address varchar,
+    Latitude float,
+    Longitude float,
+    RealLatitude float,
+    RealLongitude float
+)
+;
+create table if not exists ES_CaseFile (
+    RcId varchar(20),
+    RtId varchar(20),
+    FileName varchar,
+    FileData bytea,
+    primary key (RcId)
+)
+;
 create table if not exists ES_CasePic (
     RcId varchar(20),
     No varchar(20),
