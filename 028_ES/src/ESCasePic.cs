@@ -200,18 +200,34 @@ public class ESCasePic : BOSet
         {
             while (!rs.eof) { nos.Add(rs.get_fieldsText("No")); rs.MoveNext(); }
         }
-        string cols = kind == CESEnum_PicOrLink.eLink ? "RtfId,Name,Type,Sh,R,C,Display,FileName,Rn,Cn,FileData" : "RtfId,Name,Type,Sh,R,C,W,H,Pic";
-        foreach (string no in nos)
+        foreach (string no in nos) copyRow(kind, no, rcId, rtId, 0);
+    }
+
+    /// <summary>Copies the picture or link numbered no into field rtfId of case destRcId of template rtId, under a new number.</summary>
+    public void AddOnePicOrLink(int numCase, string destRcId, string rtId, string prompt, CESEnum_PicOrLink kind, string no, int rtfId)
+    {
+        copyRow(kind, no, destRcId, rtId, rtfId);
+    }
+
+    /// <summary>Copies row no of the pictures or links to case rcId of rtId under a new number, into field rtfId unless 0.</summary>
+    private void copyRow(CESEnum_PicOrLink kind, string no, string rcId, string rtId, int rtfId)
+    {
+        string t = table(kind);
+        string cols = kind == CESEnum_PicOrLink.eLink ? "Name,Type,Sh,R,C,Display,FileName,Rn,Cn,FileData" : "Name,Type,Sh,R,C,W,H,Pic";
+        string newNo = DBHelper.GetSysId_s(m_oDba, kind == CESEnum_PicOrLink.eLink ? CESEnum_SysId.SysIdLinkNo : CESEnum_SysId.SysIdPicNo);
+        cESParams v = new cESParams();
+        v.SetText(0, "RcId", rcId);
+        v.SetText(1, "No", newNo);
+        v.SetText(2, "RtId", rtId);
+        string fld = "RtfId";
+        if (rtfId != 0)
         {
-            string newNo = DBHelper.GetSysId_s(m_oDba, kind == CESEnum_PicOrLink.eLink ? CESEnum_SysId.SysIdLinkNo : CESEnum_SysId.SysIdPicNo);
-            cESParams v = new cESParams();
-            v.SetText(0, "RcId", rcId);
-            v.SetText(1, "No", newNo);
-            v.SetText(2, "RtId", rtId);
-            v.SetText(3, "OldNo", no);
-            string sql = "insert into " + t + " (RcId,No,RtId," + cols + ") select ?,?,?," + cols + " from " + t + " where No=?";
-            if (!m_oDba.ExecSql(ref sql, v)) ThrowError(m_oDba.errDescription);
+            v.SetInt(3, "RtfId", rtfId);
+            fld = "?";
         }
+        v.SetText(rtfId != 0 ? 4 : 3, "OldNo", no);
+        string sql = "insert into " + t + " (RcId,No,RtId,RtfId," + cols + ") select ?,?,?," + fld + "," + cols + " from " + t + " where No=?";
+        if (!m_oDba.ExecSql(ref sql, v)) ThrowError(m_oDba.errDescription);
     }
 
     /// <summary>
@@ -392,6 +408,42 @@ public class ESCasePic : BOSet
                 if (!local().ExecSql(ref lsql, v)) ThrowError(local().errDescription);
                 rs.MoveNext();
             }
+        }
+    }
+
+    /// <summary>Stores file as the form file of case rcId (ES_CaseFile), replacing the one stored before.</summary>
+    public void SaveRcFile_(string rtId, string rcId, string file)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        string sql = "delete from ES_CaseFile where RcId=?";
+        if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+        ps.SetText(1, "RtId", rtId);
+        ps.SetText(2, "FileName", Path.GetFileName(file));
+        ps.SetBlob(3, "FileData", file);
+        sql = "insert into ES_CaseFile (RcId,RtId,FileName,FileData) values (?,?,?,?)";
+        if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+    }
+
+    /// <summary>
+    /// Writes the stored form file of case rcId into dir under its stored name, which file gets;
+    /// false when the case has none.
+    /// </summary>
+    public bool caz(string rcId, ref string file, string dir)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        IESRecordset rs = m_oDba.ExecQuery("select FileName,FileData from ES_CaseFile where RcId=?", ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        using (rs)
+        {
+            if (rs.eof) return false;
+            string name = rs.get_fieldsText("FileName");
+            bool isNull = false;
+            Directory.CreateDirectory(dir);
+            if (!rs.ReadBlobToFile("FileData", Path.Combine(dir, name), ref isNull) || isNull) return false;
+            file = name;
+            return true;
         }
     }
 

@@ -531,7 +531,7 @@ public partial class cESM : BaseDBOperator
         }
         foreach (ESRtTable table in tables)
         {
-            repo.ctr(table, localDba);
+            repo.Create_BigTempTable_(table, localDba);
         }
     }
 

@@ -30,7 +30,7 @@ public partial class cESM : BaseDBOperator
         string rtIds = "";
         string users = "";   //待办用户
         // aew fills rtIds and users through ref. If either stays empty, no notification is queued.
-        aew(ref rtIds, ref users);
+        LoadFrameworkSetting(ref rtIds, ref users);
         if (string.IsNullOrEmpty(rtIds) || string.IsNullOrEmpty(users))
         {
             return;
@@ -93,7 +93,7 @@ public partial class cESM : BaseDBOperator
 
         string rtIds = "";
         string users = "";   //待办用户
-        aew(ref rtIds, ref users);
+        LoadFrameworkSetting(ref rtIds, ref users);
         if (string.IsNullOrEmpty(rtIds) || string.IsNullOrEmpty(users))
         {
             return;

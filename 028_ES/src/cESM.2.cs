@@ -121,7 +121,7 @@ public partial class cESM : BaseDBOperator {
                     {
                         RulePubFunc.f_getUserInfo(ref sysVal, ref sysValByName, m_oDba, userId, true, m_oConnState.loginInfo.sesId);
                     }
-                    abs(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, true, userId, sysValByName);
+                    AssignAutoIds(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, true, userId, sysValByName);
                 }
                 else if (item.clt == CESEnum_StdType.stdSysvar)
                 {
@@ -153,7 +153,7 @@ public partial class cESM : BaseDBOperator {
         {
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(localDba);
-            return rtfRepo.cpc(rtId, rtfIds, extended);
+            return rtfRepo.GetAutoValueFlds(rtId, rtfIds, extended);
         }
         /// <summary>
         /// 干：取rtId中StdType=3的字段，保存到case_dd与case_dd_rf，再初始化各字典的值
@@ -719,7 +719,7 @@ public partial class cESM : BaseDBOperator {
                                 fld = rt.Fields.Item(arr2[k]);
                                 if (!fld.IsVirtual)
                                 {
-                                    abs(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, !bFilterIsned, userId, null);
+                                    AssignAutoIds(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, !bFilterIsned, userId, null);
 
                                     if (rt.Name == firstTbName)
                                         Pubfunc.f_appItemToList(string.Format("F{0}", fld.Id), ref fldsWithNewId, ",", false);

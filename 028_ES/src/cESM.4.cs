@@ -137,7 +137,7 @@ public partial class cESM : BaseDBOperator
             string key;
             foreach (CESType_RuleFillApi_Req crf in fillManner)
             {
-                if (crf.TabType == CESEnum_ApiType.body)
+                if (crf.TabType == CESEnum_WebApiTabType.Simple)
                 {
                     key = "apiT" + crf.WebApiApiTIdDest;
                     if (crf.Expr.Contains(RulePubFunc.cst_SysVar_WebApiBody))
@@ -266,7 +266,7 @@ public partial class cESM : BaseDBOperator
         foreach (CESType_RuleFillApi_Req crf in fillManner)
         {
             rtf = "F" + crf.WebApiApiFIdDest;
-            if (crf.TabType == CESEnum_ApiType.body)
+            if (crf.TabType == CESEnum_WebApiTabType.Simple)
             {
                 // ifnull on both sides makes NULL and empty compare equal, so rows that differ
                 // only by NULL and '' fall into one group.
@@ -284,7 +284,7 @@ public partial class cESM : BaseDBOperator
             }
             else
             {
-                if (crf.TabType == CESEnum_ApiType.body)
+                if (crf.TabType == CESEnum_WebApiTabType.Simple)
                 {
                     // rn marks body rows as 1 and other rows as 0; the "1 as"/"0 as" text is
                     // stripped later to build the insert column list.
@@ -370,7 +370,7 @@ public partial class cESM : BaseDBOperator
                 rtfs = rtfs.Replace("1 as", "");
                 rtfs = rtfs.Replace("0 as", "");
                 sql = "insert into apiT" + webApiTxid.ToString() + "(" + rtfs + ")";
-                if (esWa.RequestTabs != null && esWa.RequestTabs.ContainsId(webApiTxid) && esWa.RequestTabs.ItemById(webApiTxid).TabType != CESEnum_ApiType.body)
+                if (esWa.RequestTabs != null && esWa.RequestTabs.ContainsId(webApiTxid) && esWa.RequestTabs.ItemById(webApiTxid).TabType != CESEnum_WebApiTabType.Simple)
                 {
                     // Non-body tables keep duplicates unless distinct is set; body tables are
                     // always deduplicated, since each group needs one body row.
@@ -942,7 +942,7 @@ public partial class cESM : BaseDBOperator
         yl.Clear();
         ys.Clear();
         yt.gyl();
-        adc();
+        ResetMsgOp();
         zi.afs();
         yt.gxp.Clear();
     }

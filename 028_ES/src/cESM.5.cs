@@ -119,7 +119,7 @@ using CLDBCommon;
                     string trace6 = "";
                     Enum_DataIn trace7 = Enum_DataIn.eDataInServerDB;
                     // The last argument is false only for the first id in the list.
-                    getDelQry(ref gg, cls, rtId, gj, ref ft, trace6, this.yj.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
+                    ExecRules(ref gg, cls, rtId, gj, ref ft, trace6, this.yj.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
                     // ReSaveRcIds from each record are merged into the caller's result across the
                     // whole batch.
                     Pubfunc.f_appItemToList(gg.ReSaveRcIds, ref result.ReSaveRcIds, ",", false);
@@ -529,7 +529,7 @@ using CLDBCommon;
             string piTmpName = wi.TName;
             // Delete rules are loaded for the work item's template id.
             cRules li = GetCachedRules(rtId, 2.ToString(), piTmpId);
-            getDelQry(li, rtId, rcId, ref delWiIds, ref saveResult, propertyce, yj.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
+            ExecRules(ref saveResult, li, rtId, rcId, ref delWiIds, propertyce, yj.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
 
             //将缓存转储修改规则的计算表达式删除,保证下次签名生成时刷新生效
             CreateCalFld(rtId, rcId, piTmpId, false, null, true);

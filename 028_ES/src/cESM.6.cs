@@ -88,7 +88,7 @@ public partial class cESM : BaseDBOperator
                 // working table always has a row for this kk.
                 bOTable.SetFldValue("kk", kk);
                 bOTable.SetFldValue("rn", 1);
-                if (!bOTable.Add2DB(-1, "kk,rn", ignoreAutoComp: true))
+                if (!bOTable.Add2DB(-1, "kk,rn", generateSysId: false))
                 {
                     ThrowError(pTab.ErrInfo);
                 }
@@ -151,7 +151,7 @@ public partial class cESM : BaseDBOperator
             num++;
         }
         boTableRecsFromWritedDb.Dispose();
-        if (!bOTable.Add2DB(-1, "", ignoreAutoComp: true))
+        if (!bOTable.Add2DB(-1, "", generateSysId: false))
         {
             ThrowError(bOTable.ErrInfo);
         }
@@ -160,7 +160,7 @@ public partial class cESM : BaseDBOperator
     private void adm(string kk, ESRtTable pTab, ref bool isNeedSaveXTabRowCol, string rcId, string wiId = "", bool isImport = false, int headMark = 0, bool isDocParaEdit = false)
     {
         bool flag = pTab.Style == CESEnum_TabStyle.cross;
-        BOTable bOTable = pTab.GetBOTable(headMark);
+        BOTable bOTable = pTab.GetBOTableForCross(headMark);
         bOTable.JoinTrans(localDba);
         bOTable.SetFilter("kk", kk);
         if (!bOTable.Delete())
@@ -267,7 +267,7 @@ public partial class cESM : BaseDBOperator
             num4++;
         }
         boTableRecsFromWritedDb.Dispose();
-        if (!bOTable.Add2DB(-1, "", ignoreAutoComp: true))
+        if (!bOTable.Add2DB(-1, "", generateSysId: false))
         {
             ThrowError(bOTable.ErrInfo);
         }
@@ -619,7 +619,7 @@ public partial class cESM : BaseDBOperator
         cSaveResult cSaveResult = null;
         try
         {
-            acn();
+            ClearWordTmpDir();
             ClearErr();
             int num2 = PerFormance.Count(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? yj.UserId : userId);
             bool flag3 = !string.IsNullOrEmpty(wiId);

@@ -79,7 +79,7 @@ public partial class cESM : BaseDBOperator
         {
             if (ifPrepare)
             {
-                zj.cam();
+                zj.cak();
             }
         }
     }
@@ -166,7 +166,7 @@ public partial class cESM : BaseDBOperator
             ThrowError("Error in cESM._CaseSave: " + ResourceExternal.ErrMsg(53136));
         }
 
-        aaz(rtId, ref rcId, ref oper, actionName, ifConvert, wiId, ifAdd && ifTmpSave ? 0 : 1, false);
+        StartPagingInfo(rtId, ref rcId, ref oper, actionName, ifConvert, wiId, ifAdd && ifTmpSave ? 0 : 1, false);
 
         bool ifEnd = false;
         if (!string.IsNullOrEmpty(wiId))    //案件或自动提交
@@ -200,24 +200,24 @@ public partial class cESM : BaseDBOperator
 
             if (tmp.IfLockByExp)
             {
-                repo.bdi(rtId, 0, 5, rcId, wiId);
+                repo.AddTrigger_DependDate(rtId, 0, 5, rcId, wiId);
             }
 
             if (tmp.IfLockDeleteByExp)
             {
-                repo.bdi(rtId, 1, 5, rcId, wiId);
+                repo.AddTrigger_DependDate(rtId, 1, 5, rcId, wiId);
             }
 
             if (tmp.IfHidByExp)
             {
-                repo.bdi(rtId, 2, 5, rcId, wiId);
+                repo.AddTrigger_DependDate(rtId, 2, 5, rcId, wiId);
             }
 
             if (tmp.HasNoticeExp)
             {
                 ESTmpNoticeRepo noticeRepo = new ESTmpNoticeRepo();
                 noticeRepo.JoinTrans(this);
-                noticeRepo.dbn(rtId, rcId);
+                noticeRepo._RenewStateAfterCaseSave(rtId, rcId);
             }
         }
 
@@ -415,7 +415,7 @@ public partial class cESM : BaseDBOperator
             if (tab.Style == CESEnum_TabStyle.cross && tab.NotSaveEmptyVal)
             {
                 skipEmpty = true;
-                keyFld = tab.Fields.FirstOrDefault(afd);
+                keyFld = tab.Fields.FirstOrDefault(f => f.HeadMark == 0);
             }
 
             object val = null;
@@ -489,15 +489,12 @@ public partial class cESM : BaseDBOperator
                             {
                                 if (val.ToString().StartsWith("(DownloadUrlToBeGenerated)"))
                                 {
-                                    cESM.bi urlKey = new cESM.bi
-                                    {
-                                        agj = val.ToString().Split('|')[0].Replace("(DownloadUrlToBeGenerated)", "")
-                                    };
+                                    string urlKey = val.ToString().Split('|')[0].Replace("(DownloadUrlToBeGenerated)", "");
                                     string url = val.ToString().Split('|')[1];
                                     string fileKey = "";
-                                    if (picLinkMap.ContainsValue(urlKey.agj))
+                                    if (picLinkMap.ContainsValue(urlKey))
                                     {
-                                        fileKey = picLinkMap.FirstOrDefault(urlKey.agk).Key;
+                                        fileKey = picLinkMap.FirstOrDefault(kv => kv.Value == urlKey).Key;
                                         if (!string.IsNullOrEmpty(fileKey))
                                         {
                                             url = string.Format(url, fileKey, Pubfunc.MD5_Str(rcId));
@@ -617,7 +614,7 @@ public partial class cESM : BaseDBOperator
         string cond = "";
         if (tab.Style == CESEnum_TabStyle.cross && tab.NotSaveEmptyVal)
         {
-            ESRtField keyFld = tab.Fields.FirstOrDefault(afe);
+            ESRtField keyFld = tab.Fields.FirstOrDefault(f => f.HeadMark == 0);
             if (keyFld != null)
             {
                 cond = " and F{0} is not null";

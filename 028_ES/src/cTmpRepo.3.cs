@@ -581,19 +581,19 @@ public partial class cTmpRepo:cBORepo
             //数据锁定
             if(x.LockExpSpec != x.lockExpSpec)
             {
-                this.bdi(x.RtId, x.LockExpSpec, x.LockExpDependDate, 0);
+                this.AddTrigger_DependDate(x.RtId, x.LockExpSpec, x.LockExpDependDate, 0);
             }
 
             //删除约束
             if (x.LockDeleteExpSpec != x.lockDeleteExpSpec)
             {
-                this.bdi(x.RtId, x.LockDeleteExpSpec, x.LockDeleteExpDependDate, 1);
+                this.AddTrigger_DependDate(x.RtId, x.LockDeleteExpSpec, x.LockDeleteExpDependDate, 1);
             }
 
             //数据隐藏
             if (x.HidExpSpec != x.hidExpSpec)
             {
-                this.bdi(x.RtId, x.HidExpSpec, x.HidExpDependDate, 2);
+                this.AddTrigger_DependDate(x.RtId, x.HidExpSpec, x.HidExpDependDate, 2);
             }
 
             // The post-commit call on the template runs only when the commit succeeds, so on any

@@ -67,7 +67,7 @@ public partial class cTmpRepo : cBORepo
             }
             foreach (ESRtTable table in tables)
             {
-                tableRepo.ctr(table, m_localDba); // 生成表记录到中间表MidView
+                tableRepo.Create_BigTempTable_(table, m_localDba); // 生成表记录到中间表MidView
             }
         }
     }
@@ -293,7 +293,7 @@ public partial class cTmpRepo : cBORepo
         {
             // The lock methods pass 0, the delete-lock methods pass 1 and the hide methods pass 2.
             // The ByRtIds methods pass 6, and the DependDate methods pass 4 and always true.
-            bdi(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("LockExpSpec", i), tmpTable.GetFldValue<int>("LockDependDate", i) == 0 ? false : true,
+            AddTrigger_DependDate(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("LockExpSpec", i), tmpTable.GetFldValue<int>("LockDependDate", i) == 0 ? false : true,
                 0, 6, "", "");
         }
 
@@ -319,7 +319,7 @@ public partial class cTmpRepo : cBORepo
 
         for (int i = 0; i < tmpTable.RecordNum; i++)
         {
-            bdi(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("LockExpSpec", i), true, 0, 4, "", "");
+            AddTrigger_DependDate(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("LockExpSpec", i), true, 0, 4, "", "");
         }
     }
 
@@ -343,7 +343,7 @@ public partial class cTmpRepo : cBORepo
 
         for (int i = 0; i < tmpTable.RecordNum; i++)
         {
-            bdi(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("lockDeleteExpSpec", i), true, 1, 4, "", "");
+            AddTrigger_DependDate(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("lockDeleteExpSpec", i), true, 1, 4, "", "");
         }
     }
 
@@ -367,7 +367,7 @@ public partial class cTmpRepo : cBORepo
 
         for (int i = 0; i < tmpTable.RecordNum; i++)
         {
-            bdi(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("HidExpSpec", i), true, 2, 4, "", "");
+            AddTrigger_DependDate(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("HidExpSpec", i), true, 2, 4, "", "");
         }
     }
     
@@ -389,7 +389,7 @@ public partial class cTmpRepo : cBORepo
 
         for (int i = 0; i < tmpTable.RecordNum; i++)
         {
-            bdi(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("HidExpSpec", i),
+            AddTrigger_DependDate(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("HidExpSpec", i),
                 tmpTable.GetFldValue<int>("HidDependDate", i) == 0 ? false : true,
                 2, 6, "", "");
         }
@@ -413,12 +413,64 @@ public partial class cTmpRepo : cBORepo
 
         for (int i = 0; i < tmpTable.RecordNum; i++)
         {
-            bdi(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("LockDeleteExpSpec", i),
+            AddTrigger_DependDate(tmpTable.GetFldText("RtId", i), tmpTable.GetFldText("LockDeleteExpSpec", i),
                 tmpTable.GetFldValue<int>("LockDeleteDependDate", i) == 0 ? false : true,
                 1, 6, "", "");
         }
     }
 
+
+    /// <summary>
+    /// Re-evaluates a template's lock (kind 0), delete-lock (1) or hide (2) expression: the state
+    /// of case rcId, or of every case of rtId when rcId is empty, is cleared, and the spec's
+    /// update (its sql attribute, limited by @rcId) sets it again where the expression holds.
+    /// mode names the occasion (4 date refresh, 5 case save, 6 template list, 8 case delete).
+    /// </summary>
+    internal void AddTrigger_DependDate(string rtId, string spec, bool dependDate, int kind, int mode = 0, string rcId = "", string wiId = "")
+    {
+        string col = new[] { "LockState", "LockDeleteState", "HidState" }[kind];
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RtId", rtId);
+        string where = " where RtId=?";
+        if (!string.IsNullOrEmpty(rcId))
+        {
+            ps.SetText(1, "RcId", rcId);
+            where += " and RcId=?";
+        }
+        string sql = "update ES_RepCase set " + col + "=0" + where;
+        if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+        string upd = string.IsNullOrEmpty(spec) ? "" : Pubfunc.getNodeAttr(spec, "sql");
+        if (string.IsNullOrEmpty(upd)) return;
+        List<string> rcIds = new List<string>();
+        if (!string.IsNullOrEmpty(rcId)) rcIds.Add(rcId);
+        else
+        {
+            IESRecordset rs = m_oDba.ExecQuery("select RcId from ES_RepCase" + where, ps);
+            if (rs == null) ThrowError(m_oDba.errDescription);
+            using (rs)
+            {
+                while (!rs.eof) { rcIds.Add(rs.get_fieldsText(0)); rs.MoveNext(); }
+            }
+        }
+        foreach (string id in rcIds)
+        {
+            cESParams p = new cESParams();
+            p.SetText(0, "rcId", id);
+            string s = upd.Replace("@rcId", "?");
+            if (!m_oDba.ExecSql(ref s, p)) ThrowError(m_oDba.errDescription);
+        }
+    }
+
+    /// <summary>The same for the expression the template stores for kind.</summary>
+    internal void AddTrigger_DependDate(string rtId, int kind, int mode, string rcId, string wiId)
+    {
+        BOTable t = SubTable("ES_Tmp");
+        t.ClearValuesAndFilter();
+        t.SetFilter("RtId", rtId);
+        string fld = new[] { "LockExpSpec", "LockDeleteExpSpec", "HidExpSpec" }[kind];
+        if (!t.GetOne(fld)) ThrowError(t.ErrInfo);
+        AddTrigger_DependDate(rtId, t.RecordNum == 0 ? "" : t.GetFldText(fld), false, kind, mode, rcId, wiId);
+    }
 
     internal bool TouchUpdateInfo(string pRtId)
     {

@@ -377,7 +377,7 @@ using System.Collections.Generic;
             bool inTrans = false;
             bool hasPics = false;
             ClearErr();
-            adc();
+            ResetMsgOp();
             try
             {
                 // acz runs before the transaction starts; its result decides whether pictures are
@@ -553,7 +553,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewCase)
                             {
-                                ach(ref result, rs, rule, kk, userId, rcId, isLocal, recursive);
+                                Save2Excel(ref result, rs, rule, kk, userId, rcId, isLocal, recursive);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleUpd || rule.RuleType == Enum_RuleType.eRuleInsDetail)
                             {
@@ -569,7 +569,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewWord)
                             {
-                                aci(ref result, rs, rule, kk, isLocal);
+                                Save2Word(ref result, rs, rule, kk, isLocal);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleWebApiWriter)
                             {

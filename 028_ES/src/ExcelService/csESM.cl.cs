@@ -35,7 +35,7 @@ using CLDBCommon;
 
             String destRtId = r.RtIdDest;
             string ruleId = r.RuleId;
-            BOTable recSrc = createRecset_Map_Match(ruleId, recMatchTmp);
+            BOTable recSrc = acw(ruleId, recMatchTmp);
 
             string tmpStr = "";
             // The template is loaded only when batchRuleCanPic is false; otherwise yn is used as
@@ -65,7 +65,7 @@ using CLDBCommon;
             }
 
             Dictionary<string, bf> kBfs = new Dictionary<string, bf>();
-            save2ExcelGetTagsAndGrp(krr, ruleId, connCacheId, ref kBfs, recSrc);
+            acx(krr, ruleId, connCacheId, ref kBfs, recSrc);
 
             // No groups means nothing to save; returning here reserves no ids.
             if (kBfs.Count == 0)
@@ -98,7 +98,7 @@ using CLDBCommon;
 
                 oper = new CESType_RcOperator();
                 oper.RcId = kaAll.ss1;
-                oper.opUser = GetOperateUser(kaAll.sa1);
+                oper.opUser = GetOperator(kaAll.sa1);
                 opers.Add(oper);
                 kaAll.sa1 = oper.opUser.UserId;
                 if (sessionUserId == 0)
@@ -145,7 +145,7 @@ using CLDBCommon;
                 // newWiIds and workerNames come back as comma lists positionally aligned with
                 // wiIds; the loop below depends on that alignment, e.g. the third reserved id
                 // takes the third new item id and worker name.
-                excute2Wi_wf(destRtId, wiIds, ref newWiIds, ref workerNames, ref modified, ref workers, opers);
+                StartCase(destRtId, wiIds, ref newWiIds, ref workerNames, ref modified, ref workers, opers);
                 Pubfunc.f_mergeSet(newWiIds, ref b.newNormalWiIds, ',');
 
                 string[] riIds_c = newWiIds.Split(',');
@@ -200,9 +200,9 @@ using CLDBCommon;
 
             // Runs once for the whole batch, after all groups have item ids, using the first
             // group's operator and the modified count from the workflow step.
-            afterWorkflowStart(destRtId, sessionUserId, modified, false);
+            InitLockAndHiddenInf(destRtId, sessionUserId, modified, false);
 
-            List<cy> linkDefs = getRuleLinkDefs(destRtId, ym.afj, false);
+            List<cy> linkDefs = abm(destRtId, ym.afj, false);
             bool hasLinkDefs = linkDefs.Count > 0;
 
             string rcId = "";
@@ -221,12 +221,12 @@ using CLDBCommon;
                 // group's sa1 here, not its own.
                 if (hasLinkDefs)
                 {
-                    applyRuleLinks(destRtId, grpKey, kaAll.sa1, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
+                    abl(destRtId, grpKey, kaAll.sa1, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
                 }
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.
                 saveRes.clear();
-                saveWiRecord(grpKey, destRtId, rcId, ref saveRes, true, wiId, modified, workers, autoCommit, rd.sa1, "", false, isInclHyper, isInclLink, isInclHyper, true, workerName, "", Enum_AutoCommitType.None);
+                adx(grpKey, destRtId, rcId, ref saveRes, true, wiId, modified, workers, autoCommit, rd.sa1, "", false, isInclHyper, isInclLink, isInclHyper, true, workerName, "", Enum_AutoCommitType.None);
                 Pubfunc.f_mergeSet(saveRes.newNormalWiIds, ref b.newNormalWiIds, ',');
                 Pubfunc.f_mergeSet(saveRes.ReSaveRcIds, ref b.ReSaveRcIds, ',');
                 // OpenIds entries have the form "rcId:wiId", e.g. "R12:W34"; wiId is empty when no
@@ -314,12 +314,12 @@ using CLDBCommon;
                                     // follows the first character.
                                     fldId = int.Parse(fldName.Substring(1));
                                     fld = rt.Fields.ItemById(fldId);
-                                    picOrLink = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? CESEnum_PicOrLink.pic : CESEnum_PicOrLink.link;
-                                    getCellPos(rt.Style, fld, rowNo, 0, ref row, ref col);
+                                    picOrLink = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? CESEnum_PicOrLink.ePic : CESEnum_PicOrLink.eLink;
+                                    acv(rt.Style, fld, rowNo, 0, ref row, ref col);
                                     linkVal = "";
                                     if (fld.BaseType == CESEnum_BaseType.esBaseTypePic && !picKeys.ContainsKey(fldVal))
                                     {
-                                        picKeys.Add(fldVal, getPicKey(tmpPath, fldVal));
+                                        picKeys.Add(fldVal, act(tmpPath, fldVal));
                                     }
                                     // The same picture in the same field within one group reuses
                                     // the first created link instead of creating it again; links
@@ -332,7 +332,7 @@ using CLDBCommon;
                                     {
                                         if (isDataValidationList)
                                         {
-                                            createPicOrLinkToFile(picOrLink, fldVal, ref linkVal, destRtId, rcId, tmpPath, grpKey, fld.SheetId, fldId, row, col, true, refFile);
+                                            acu(picOrLink, fldVal, ref linkVal, destRtId, rcId, tmpPath, grpKey, fld.SheetId, fldId, row, col, true, refFile);
                                         }
                                         else
                                         {
@@ -376,7 +376,7 @@ using CLDBCommon;
                 return;
             }
             string ruleId = r.RuleId;
-            createRecset_Map_Match(ruleId, recMatchTmp);
+            acw(ruleId, recMatchTmp);
             cRuleNewWordRepo wordRepo = new cRuleNewWordRepo();
             wordRepo.Connect(m_oDba);
             cRuleNewWord krr = wordRepo.GetOne(r.RuleId, false);
@@ -398,7 +398,7 @@ using CLDBCommon;
             {
                 foreach (ESRtTable rt in rtsAll)
                 {
-                    rts.ctr(rt, localDba);
+                    rts.Create_BigTempTable_(rt, localDba);
                 }
             }
 
