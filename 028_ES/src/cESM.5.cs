@@ -324,20 +324,20 @@ using CLDBCommon;
                 if (j.RuleType == Enum_RuleType.eRuleUpd || j.RuleType == Enum_RuleType.eRuleInsDetail)
                 {
                     Pubfunc.f_appItemToList(j.RuleId, ref c, ",", false);
-                    if (j.HasTmpAction)
+                    if (!string.IsNullOrEmpty(j.RtIdDestInLockDelete + j.RtIdDestInLock + j.RtIdDestInNotice + j.RtIdDestAutoCommit + j.RtIdDestInHid))
                     {
-                        Pubfunc.f_mergeSet(j.DelTriggerTmpIds, ref g, ',');
-                        Pubfunc.f_mergeSet(j.LockTmpIds, ref h, ',');
-                        Pubfunc.f_mergeSet(j.NoticeTmpIds, ref i, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInLockDelete, ref g, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInLock, ref h, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInNotice, ref i, ',');
 
-                        Pubfunc.f_mergeSet(j.RelaTmpIds, ref k, ',');
-                        Pubfunc.f_mergeSet(j.OrderTmpIds, ref l, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestAutoCommit, ref k, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInHid, ref l, ',');
 						
-						m = j.DelTriggerTmpIds;
-                        Pubfunc.f_mergeSet(j.LockTmpIds, ref m, ',');
-						Pubfunc.f_mergeSet(j.NoticeTmpIds, ref m, ',');
-                        Pubfunc.f_mergeSet(j.RelaTmpIds, ref m, ',');
-                        Pubfunc.f_mergeSet(j.OrderTmpIds, ref m, ',');
+						m = j.RtIdDestInLockDelete;
+                        Pubfunc.f_mergeSet(j.RtIdDestInLock, ref m, ',');
+						Pubfunc.f_mergeSet(j.RtIdDestInNotice, ref m, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestAutoCommit, ref m, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInHid, ref m, ',');
                         // The merged id list becomes SQL string literals: embedded quotes are
                         // doubled and each comma becomes a literal separator, so "12,15" becomes
                         // "'12','15'". A null list becomes "''".
@@ -360,7 +360,7 @@ using CLDBCommon;
                         m_oDba.ExecSql( ref d, f);
 
                         e = e.Replace(RulePubFunc.cst_SysVar_RtId, m);
-                        ExecClearChg(e, j.DtNameDest);
+                        ExecSqlWithCopies(e, j.DtNameDest);
                     }
                 }
             }
@@ -369,14 +369,14 @@ using CLDBCommon;
                 // transaction. Empty lists are skipped.
                 cTmpRepo rep = new cTmpRepo();
                 rep.JoinTrans(this);
-                if (!string.IsNullOrEmpty(g)) rep.delTrigger(g);
-                if (!string.IsNullOrEmpty(h)) rep.modifyToLocked(h);
-                if (!string.IsNullOrEmpty(l)) rep.delByOrder(l);
+                if (!string.IsNullOrEmpty(g)) rep.LockDeleteViewsByRtIds(g);
+                if (!string.IsNullOrEmpty(h)) rep.LockViewsByRtIds(h);
+                if (!string.IsNullOrEmpty(l)) rep.HideViewsByRtIds(l);
                 if (!string.IsNullOrEmpty(i))
                 {
                     ESTmpNoticeRepo rep2 = new ESTmpNoticeRepo();
                     rep2.JoinTrans(this);
-                    rep2.makeNoticeRegister(i);
+                    rep2._RenewTodayTmpNotices(i);
                 }
             }
         }
@@ -863,7 +863,7 @@ using CLDBCommon;
                 // HasCaseAuth returns instead of the _wi query, and both are passed to
                 // cAuthDataForEdit below.
                 ked3 = true;
-                if (!am.HasCaseAuth(ref kedTmp, rch.RtId, rcId, this.yj.UserId, readOnly, null))
+                if (!am.CheckOpenAuth(ref kedTmp, rch.RtId, rcId, this.yj.UserId, readOnly, null))
                     ThrowError(53112 + (readOnly ? 0 : 1));
             }
 
@@ -915,8 +915,8 @@ using CLDBCommon;
                 else
                 {
                     this.ym.afi = kh;
-                    this.ym.AuthData = loadAuthData(kh, "*");
-                    this.SetAuthData();
+                    this.ym.afp = GetFldsBase64(kh, "*");
+                    this.SaveLockAndHiddenInf();
                 }
                 result.hideFlds = GetHiddenFlds(kh, this.yj.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
                 if (DBHelper.NeedDownLoadXlsFile(m_oConnState))

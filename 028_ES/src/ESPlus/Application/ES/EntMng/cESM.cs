@@ -1151,6 +1151,24 @@ using ESBasic;
         }
 
         /// <summary>
+        /// The fields that task wftId hides (ES_WftFld.Hidden), as a comma list of RtfIds.
+        /// </summary>
+        private string GetCurFldBeforeWft2(int wftId, bool onlyShowCompletedFlds, string fldScope, string rtId)
+        {
+            cWorkflowRepo repo = new cWorkflowRepo();
+            repo.Connect(m_oDba);
+            string rtfStr = "";
+            foreach (CESType_wftFld fld in repo.GetAllOfWft(wftId, rtId))
+            {
+                if (fld.Hidden)
+                {
+                    Pubfunc.f_appItemToList(fld.RtfId.ToString(), ref rtfStr, ",", false);
+                }
+            }
+            return rtfStr;
+        }
+
+        /// <summary>
         /// 取用户在模板上的隐藏字段(多个权限时取交集)
         /// </summary>
         /// <returns></returns>
