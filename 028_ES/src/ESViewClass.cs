@@ -51,7 +51,7 @@ public class ESViewClassRepo : BOSet
         base.AddFldInMain("UpdTime", ESDataTypes.eDateTime, base.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false, false);
         // Class names must be unique under the same parent. CheckUnique and FindByName depend on
         // this pair.
-        base.MainTable.AddAk("SuperId,ClassName", new int?(59616));
+        base.MainTable.AddAk("SuperId,ClassName", 59616);
         base.AddSubTable("ES_ViewTable", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
         base.AddFldInSub("ES_ViewTable", "ClassId", ESDataTypes.eInt32, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false, false, false);
         // Rows in ES_ViewTable point at a class through ClassId, with the setdefault delete

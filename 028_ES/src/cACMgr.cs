@@ -327,7 +327,7 @@ public class cACMgr: BaseDBOperator
         catch (Exception e) {
             // This path throws instead of returning false, so callers must catch; the message uses
             // the public method's name.
-            ThrowError("Error in cACMgr.OpenAuthForRcIdByUser: " + e.Message, CESEnum_ErrType.Customed, "");
+            ThrowError("Error in cACMgr.OpenAuthForRcIdByUser: " + e.Message);
             return false;
         }
     }

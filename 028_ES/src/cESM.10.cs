@@ -207,7 +207,7 @@ public partial class cESM : BaseDBOperator {
 	public bool GetRcIdsExsitsLinkAndPicInNFS(string rtId, ref string rcIds) {
 		try {
 			this.ClearErr();
-			rcIds = this.zj.cbi(rtId);
+			rcIds = this.zj.cbh(rtId);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.GetRcIdsExsitsLinkAndPicInNFS: " + e.Message, CESEnum_ErrType.Customed, "");
 			return false;
@@ -417,7 +417,7 @@ public partial class cESM : BaseDBOperator {
 				IEnumerable<KeyValuePair<string, string>> all = rtt.Union(ffp.GetLinksToLocal(pLink, savePath, null));
 				// Union of pictures and links; a key present in both with different paths makes
 				// ToDictionary throw.
-				rtt = Enumerable.ToDictionary<KeyValuePair<string, string>, string, string>(all, aff, afg);
+				rtt = Enumerable.ToDictionary<KeyValuePair<string, string>, string, string>(all, kv => kv.Key, kv => kv.Value);
 			}
 
 			if (rtt.Count > 0) {

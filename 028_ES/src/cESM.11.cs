@@ -230,7 +230,7 @@ public partial class cESM : BaseDBOperator
         ClearErr();
         cACMgr oACMgr = new cACMgr();
         oACMgr.Connect(m_oConnState, "", "", "");
-        bool bRet = oACMgr.pw(fromUserId, toUserId, bCopy, selectIds);
+        bool bRet = oACMgr.HandOverDesign(fromUserId, toUserId, bCopy, selectIds);
         if (!bRet)
         {
             SetErr(oACMgr.ErrInfo);

@@ -530,10 +530,7 @@ using System.Security.Cryptography;
                 int state = 0;
                 cRepCaseRepo rcR = new cRepCaseRepo();
                 rcR.Connect(m_oConnState);
-                if (!rcR.CheckState(rcId, ref userLogin, ref lastModTime, ref thisMayBeLocked, ref userName, ref userId, ref offLine, ref locked, ref state))
-                {
-                    ThrowError(rcR.ErrInfo);
-                }
+                rcR.CheckState(rcId, ref userLogin, ref lastModTime, ref thisMayBeLocked, ref userName, ref userId, ref offLine, ref locked, ref state);
                 if (!readOnly)
                 {
                     // Editing is only allowed offline or through a work item.

@@ -124,7 +124,7 @@ using CLDBCommon;
                 // Mode 2 never looks up an existing case; an empty query also skips the lookup.
                 if (linkMode != 2 && !string.IsNullOrEmpty(linkSql))
                 {
-                    oRs = m_oDba.ExecQuery(linkSql, (object)oParams, (string)null);
+                    oRs = m_oDba.ExecQuery(linkSql, oParams, null);
                     // No matching case still counts as success, and rcId, wiId, hasWi, locked and
                     // lstFiller keep their incoming values.
                     if (oRs.eof)
@@ -188,7 +188,7 @@ using CLDBCommon;
             try
             {
                 ClearErr();
-                oRs = m_oDba.ExecQuery(sql, (object)oParams, (string)null);
+                oRs = m_oDba.ExecQuery(sql, oParams, null);
                 if (oRs.eof)
                 {
                     return false;
@@ -449,7 +449,7 @@ using CLDBCommon;
                         string sql = " select UserId from ES_WiTodo_Done where WiId=?";
                         cESParams oParams = new cESParams();
                         DBHelper.SetCol(ref oParams, "WiId", newWiId);
-                        IESRecordset oRs = m_oDba.ExecQuery(sql, (object)(oParams), (string)null);
+                        IESRecordset oRs = m_oDba.ExecQuery(sql, oParams, null);
                         using (oRs)
                         {
                             while (!oRs.eof)
@@ -896,7 +896,7 @@ using CLDBCommon;
                 DBHelper.SetCol(ref oParams, "refType", 15, ESDataTypes.Integer, false, null, false, -1);
                 DBHelper.SetCol(ref oParams, "rtId", rtId, ESDataTypes.Varchar, false, null, false, -1);
                 IESRecordset oRs = null;
-                oRs = m_oDba.ExecQuery(sql, (object)(oParams), (string)null);
+                oRs = m_oDba.ExecQuery(sql, oParams, null);
 
                 string rt = "";
                 while (!oRs.eof)
