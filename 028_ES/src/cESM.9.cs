@@ -491,6 +491,42 @@ public partial class cESM : BaseDBOperator
     /// This builds the preset values of the fields as, for example, &lt;Datas&gt;&lt;Data Id="5"
     /// v="abc"/&gt;&lt;/Datas&gt;. Fields with an empty AutoCommitData are left out.
     /// </summary>
+    /// <summary>
+    /// Loads case rcId (work item wiId) into the local tables under kk for a save made here as
+    /// userId: its rows, pictures and links; the preset values autoCommitData
+    /// (GetAutoCommitDataXml: Data Id=RtfId v=value) are written over its fields, and the standard
+    /// values of stdList (abm) filled in.
+    /// </summary>
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null)
+    {
+        yq = GetRtTables(rtId);
+        adk(kk, rtId, rcId, wiId);
+        zj.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
+        zj.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
+        if (!string.IsNullOrEmpty(autoCommitData))
+        {
+            XmlDocument doc = new XmlDocument();
+            doc.LoadXml(autoCommitData);
+            foreach (XmlElement data in doc.DocumentElement.ChildNodes)
+            {
+                ESRtField fld = yq.FindFld(int.Parse(data.GetAttribute("Id")));
+                if (fld == null) continue;
+                ESRtTable tab = yq.ItemById(fld.RttId);
+                string table = "T" + tab.Id + (tab.Style == CESEnum_TabStyle.cross ? "_" + fld.HeadMark : "");
+                cESParams ps = new cESParams();
+                ps.SetText(0, "v", data.GetAttribute("v"));
+                ps.SetText(1, "kk", kk);
+                string sql = "update " + table + " set F" + fld.Id + "=? where kk=?";
+                if (!localDba.ExecSql(ref sql, ps)) ThrowError(localDba.errDescription);
+            }
+        }
+        if (stdList != null && stdList.Count > 0)
+        {
+            string xml = "";
+            abl(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
+        }
+    }
+
     private string GetAutoCommitDataXml(string rtId, int tId)
     {
         cWorkflowRepo obWR = new cWorkflowRepo();
@@ -755,9 +791,9 @@ public partial class cESM : BaseDBOperator
                 CLDBCommon.IDBAccessor objDBA = DBHelper.CreateDba(objConnState, "");
                 cTmpRepo objTmpRepo = new cTmpRepo();
                 objTmpRepo.JoinTrans(objDBA);
-                objTmpRepo.bdy();
-                objTmpRepo.bdz();
-                objTmpRepo.bea();
+                objTmpRepo.LockViewsDependDate();
+                objTmpRepo.LockDeleteViewsDependDate();
+                objTmpRepo.HideViewsDependDate();
                 objDBA.CommitTrans();
             }
             catch (Exception ex)
@@ -784,7 +820,7 @@ public partial class cESM : BaseDBOperator
     {
         ESTmpNoticeRepo objTmpNoticeRepo = new ESTmpNoticeRepo();
         objTmpNoticeRepo.Connect(this.st, "", "");
-        if (!objTmpNoticeRepo.dbn())
+        if (!objTmpNoticeRepo._RenewTodayTmpNoticesInOtherDb())
         {
             SetErr(objTmpNoticeRepo.ErrInfo);
             return false;
