@@ -544,7 +544,7 @@ public class cESDbQueryRepo : BaseDBOperator
 
             for (i = 0; i < ws.Count; i++)
             {
-                ws.Item(i).cqb = authRcTable;
+                ws.Item(i).AuthData = authRcTable;
                 ws.Item(i).HiddenFlds = hiddenFlds;
             }
 

@@ -538,7 +538,7 @@ public partial class cESM : BaseDBOperator {
                 string hiddenFldsByUserDefault = abq(userOption, tabs);
                 foreach (ESRtTable rt in tabs)
                 {
-                    rt.cqb = authData;//应该是权限数据
+                    rt.AuthData = authData;//应该是权限数据
                     rt.HiddenFlds = roleIds;
                     rt.HiddenFldsOnWorkbench = hiddenFldsByUserDefault;
                 }
@@ -571,10 +571,10 @@ public partial class cESM : BaseDBOperator {
                 string authData = "";
                 ESTmpWordRepo wordRepo = new ESTmpWordRepo();
                 wordRepo.Connect(m_oDba);
-                authData = wordRepo.dco(rtId, userId);
+                authData = wordRepo.getAuths(rtId, userId);
                 foreach (ESRtTable rt in tabs)
                 {
-                    rt.cqb = authData;
+                    rt.AuthData = authData;
                 }
                 return true;
             }

@@ -1917,7 +1917,7 @@ public class cGetData : BOSet
             ThrowError("Error in GetWhereForAllrcIdByUser_: " + tname + " is not defined.");
         }
         ESRtTable rt = rtts.Item(tname);
-        if (rt.cqb == "")
+        if (rt.AuthData == "")
         {
             ThrowError(string.Format("User {0} has no authorities to read data from {1}", userId, tname));
         }
@@ -1939,7 +1939,7 @@ public class cGetData : BOSet
         {
             baseSql = baseSql.Replace("N'", "'");
         }
-        xd.LoadXml(rt.cqb);
+        xd.LoadXml(rt.AuthData);
         XmlElement root = xd.DocumentElement;
         int canUpd = 0;
         int canDel = 0;

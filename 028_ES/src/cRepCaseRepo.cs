@@ -231,7 +231,7 @@ public class cRepCaseRepo : BOSet
         MainTable.SetFldValue("OpenBy", 0);
         MainTable.SetFldValue("OpenByName", "");
         MainTable.SetFldValue("OpenBySesId", "");
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("OpenState,OpenBy,OpenByName,OpenBySesId")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>The task's cleared fields leave the case unfilled again: its last filler is cleared.</summary>
@@ -241,7 +241,7 @@ public class cRepCaseRepo : BOSet
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
         MainTable.SetFldValue("LstFillDate", DateTime.Now);
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("LstFillDate")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>Before a case is submitted again (its work item undone) it is set back to state 0.</summary>
@@ -250,7 +250,7 @@ public class cRepCaseRepo : BOSet
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
         MainTable.SetFldValue("State", 0);
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("State")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>After a template's data is deleted its cases are no longer open.</summary>
@@ -262,7 +262,27 @@ public class cRepCaseRepo : BOSet
         MainTable.SetFldValue("OpenBy", 0);
         MainTable.SetFldValue("OpenByName", "");
         MainTable.SetFldValue("OpenBySesId", "");
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("OpenState,OpenBy,OpenByName,OpenBySesId")) ThrowError(MainTable.ErrInfo);
+    }
+
+    /// <summary>Whether case rcId is checked out (open) by the session sesId.</summary>
+    public void sc(string rcId, string sesId, ref bool checkedBySession)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RcId", rcId);
+        MainTable.SetFilter("OpenState", 1);
+        MainTable.SetFilter("OpenBySesId", sesId);
+        if (!MainTable.GetOne("RcId")) ThrowError(MainTable.ErrInfo);
+        checkedBySession = MainTable.RecordNum > 0;
+    }
+
+    /// <summary>After a template's workflow is removed its cases are bound to no work item.</summary>
+    public void sk(string rtId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RtId", rtId);
+        MainTable.SetFldValue("WiId", "");
+        if (!MainTable.UpdateByFilter("WiId")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>The template's case ids as a comma list.</summary>

@@ -146,6 +146,8 @@ namespace Lorsario.Zenvaro.Core
 
         public List<ESAttchField> AttchFields = new List<ESAttchField>();
         internal string _attchFlds = "";
+        /// <summary>The user's authority data on the table (cTmpRepo.GetUserAuthData_), as XML.</summary>
+        public string AuthData = "";
         public string HiddenFlds = "";
 		public string HiddenFldsOnWorkbench = "";
         //在分析工作台上，出去隐藏字段后，报表字段，附件字段，表页签的先后顺序
