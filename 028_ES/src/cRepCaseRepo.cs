@@ -265,6 +265,39 @@ public class cRepCaseRepo : BOSet
         if (!MainTable.UpdateByFilter("OpenState,OpenBy,OpenByName,OpenBySesId")) ThrowError(MainTable.ErrInfo);
     }
 
+    /// <summary>
+    /// Saves the cell formats of the case's special fields (local case_format under kk) as those
+    /// of case rcId (ES_CaseFormat); an existing case's are replaced unless ifAdd.
+    /// </summary>
+    public void si(string kk, string rcId, bool ifAdd)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "rcId", rcId);
+        string sql = "delete from ES_CaseFormat where rcId=?";
+        if (!ifAdd && !m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+        IDBAccessor local = DBHelper.CreateDba2Local(m_sLocalDbKey, "");
+        cESParams lp = new cESParams();
+        lp.SetText(0, "kk", kk);
+        using (IESRecordset rs = local.ExecQuery("select rtfId,r,c,sh,data from case_format where kk=?", lp))
+        {
+            if (rs == null) ThrowError(local.errDescription);
+            while (!rs.eof)
+            {
+                cESParams v = new cESParams();
+                v.SetText(0, "rcId", rcId);
+                v.SetInt(1, "rtfId", rs.get_fieldsInt("rtfId"));
+                v.SetInt(2, "r", rs.get_fieldsInt("r"));
+                v.SetInt(3, "c", rs.get_fieldsInt("c"));
+                v.SetInt(4, "sh", rs.get_fieldsInt("sh"));
+                v.SetText(5, "data", rs.get_fieldsText("data"));
+                v.SetDate(6, "UpdTime", DateTime.Now);
+                sql = "insert into ES_CaseFormat (rcId,rtfId,r,c,sh,data,UpdTime) values (?,?,?,?,?,?,?)";
+                if (!m_oDba.ExecSql(ref sql, v)) ThrowError(m_oDba.errDescription);
+                rs.MoveNext();
+            }
+        }
+    }
+
     /// <summary>Whether case rcId is checked out (open) by the session sesId.</summary>
     public void sc(string rcId, string sesId, ref bool checkedBySession)
     {
