@@ -33,7 +33,7 @@ using Newtonsoft.Json;
 
                 // picSize holds width and height separated by a backslash, such as "300\200".
                 // int.Parse below throws if either part is not a whole number.
-                Pubfunc.SplitStr(picSize, "\\", out strw, out strh);
+                Pubfunc.SplitStr(picSize, "\\", ref strw, ref strh);
 
                 // For QR codes each side takes the larger of the requested value and 258, then
                 // both shrink to the smaller side so the image stays square. For example "300\200"
@@ -168,7 +168,7 @@ using Newtonsoft.Json;
                     // not outlive its data.
                     recNo = rsOfPara.get_fieldsInt("rn", 0);
                     colNo = rsOfPara.get_fieldsInt("cn", 0);
-                    findRnCnOfAPara(styleOfTab, fieldOfRtFld, recNo, colNo, out rn, out cn);
+                    acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -205,7 +205,7 @@ using Newtonsoft.Json;
                 // case_pic store.
                 fileName = repId + "_" + no + "_" + (Pubfunc.GetRndName().Replace(" ", "_") + ii.ToString());
                 filea = dir + System.IO.Path.DirectorySeparatorChar + fileName + ".png";
-                filea = Pubfunc.GetPathNotRepeat(filea, out fileName);
+                filea = Pubfunc.GetPathNotRepeat(filea, ref fileName);
                 barCodeHelper.EncodeAndSaveFile(barCodeInfo, barCode.CodeType, picWidth, picHeight, barCode.HasLogo,
                     barCode.LogoPath, filea, barCode.PureBarcode, barCode.TextStyle, ((int)barCode.ErrorCorrectionLevel), barCode.ProtectiveStrip);
 
@@ -217,7 +217,7 @@ using Newtonsoft.Json;
                 barCodeInfo = "";
                 recNo = rsOfPara.get_fieldsInt("rn", 0);
                 colNo = rsOfPara.get_fieldsInt("cn", 0);
-                findRnCnOfAPara(styleOfTab, fieldOfRtFld, recNo, colNo, out rn, out cn);
+                acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                 //delete from pic table before update or insert
                 tab.ClearFilter();
@@ -277,7 +277,7 @@ using Newtonsoft.Json;
         /// <summary>
         /// Records one existing picture file for field rtfId on every row of table rttId in case
         /// kk. The field gets fileName, and case_pic gets an entry at the cell given by
-        /// findRnCnOfAPara. Exceptions are reported through SetErr and a false result.
+        /// acv. Exceptions are reported through SetErr and a false result.
         /// </summary>
         public bool InsertPicToLocalDB(String kk, String rtId, int rttId, int rtfId,
             String fileName, String path, int w = 102, int h = 126)
@@ -335,7 +335,7 @@ using Newtonsoft.Json;
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
 
-                    findRnCnOfAPara(rt.Style, rtf, recNo, colNo, out rn, out cn);
+                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -430,7 +430,7 @@ using Newtonsoft.Json;
                 {
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
-                    findRnCnOfAPara(rt.Style, rtf, recNo, colNo, out rn, out cn);
+                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     tab.ClearFilter();
                     tab.SetFilter("kk", kk);
