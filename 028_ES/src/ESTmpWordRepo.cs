@@ -1330,6 +1330,14 @@ public class ESTmpWordRepo : cBORepo
         }
     }
 
+    /// <summary>Copies the word template rtId's tables into the local database unless they stand there already.</summary>
+    internal void CreateTmpData(LocalDB local, string rtId)
+    {
+        bool loaded = false;
+        if (!local.dhh(rtId, ref loaded))
+            ThrowError(local.ErrInfo);
+    }
+
     /// <summary>
     /// run for the views and fields involed in the ruleset
     /// </summary>

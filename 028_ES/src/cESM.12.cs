@@ -163,14 +163,14 @@ public partial class cESM : BaseDBOperator
 
                 rep2.CreateTmpData(this.yn, rtId);
 
-                this.CaseCreate(rtId, ref rcId, ref this.yj, "",true);
+                this.StartPagingInfo(rtId, ref rcId, ref this.yj, "", true);
                 //为大事项赋值，避免因为附件数据文件需要大事项数据作为filter。造成赋值失败
                 var save1 = this.yq;
                 this.yq = rtts;
                 bool hasPicLink = false;
                 bool hasFile = false;
                 bool hasNote = false;
-                this.GetAutoStdId(ref hasPicLink, ref hasFile, ref hasNote, true);
+                this.adw(ref hasPicLink, ref hasFile, ref hasNote, true);
                 // Restored immediately, so only GetAutoStdId sees rtts through yq.
                 this.yq = save1;
                 BOTable picTable = this.yn.dhr("case_pic", true);
@@ -285,7 +285,7 @@ public partial class cESM : BaseDBOperator
                         {
                             continue;
                         }
-                        this.DealStdId(rtt, kk, rcId, true, "", false, "", picRndName);
+                        this.ady(rtt, kk, rcId, true, "", false, "", picRndName);
                         
                     }
                 }
@@ -514,7 +514,7 @@ public partial class cESM : BaseDBOperator
         {
             this.ClearErr();
             CESTypeConnState st = this.m_oConnState;
-            st.db = DBMSSchema.essystem;
+            st.db = "ESSystem";
             ESMailQ mail = new ESMailQ();
             mail.Connect(st);
 

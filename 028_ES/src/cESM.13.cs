@@ -243,12 +243,12 @@ public partial class cESM: BaseDBOperator
     /// </summary>
     public void RepCaseData2local(string rtId, string rcId, ref string kk,int rttId=0,int rn=0, string wiId = "")
     {
-        ESRtTables rts = this.GetRtByTable(rtId);
+        ESRtTables rts = this.GetRtTables(rtId);
         kk = Pubfunc.GetRndName();
         // The temporary structures are refreshed before the case data is copied in under the new
         // key.
         RefreshTmp(rtId, true);
-        UpdateLocalData(kk, rtId, rcId, wiId, false, true);
+        adk(kk, rtId, rcId, wiId, false, true);
         // When a sub-table id is given, rows under this key whose rn differs from the given rn are
         // deleted. This keeps only row rn and drops older duplicates.
         if (rttId > 0)
@@ -302,7 +302,7 @@ public partial class cESM: BaseDBOperator
         }
         // fillState.FillFldIds is read only after this local data update and the rule lookup have
         // run.
-        UpdateLocalData(rtId, userId, slrtId, false);
+        InitLockAndHiddenInf(rtId, userId, slrtId, false);
         string ss = GetRuleFromCache(rtId, fillState.FillFldIds);
         List<string> exceptFldIds = new List<string>();
 

@@ -793,7 +793,7 @@ using System.Collections.Generic;
             }
             ESTmpWordRepo wordRepo = new ESTmpWordRepo();
             wordRepo.Connect(st, "", "");
-            wordRepo.repairFldListfillsInLocal_(yn, rtId);
+            wordRepo.CreateTmpData(yn, rtId);
             ESRtTableRepo repo = new ESRtTableRepo();
             ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, false, false);
             if (tables == null)
