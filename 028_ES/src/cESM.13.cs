@@ -144,7 +144,7 @@ public partial class cESM: BaseDBOperator
                 }
                 // This replaces any list loaded for sendOther. The final recipients are always the
                 // users whose ids were collected in sIds, for example "1,7,12".
-                ums = oUserRepo.GetList("", 0, -1, "", false, sIds);
+                ums = oUserRepo.GetUserInfos(sIds);
                 if (ums == null || ums.Count == 0)
                 {
                     return;
