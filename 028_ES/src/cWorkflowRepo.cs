@@ -30,6 +30,21 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// Whether a task of the workflow of rtId takes its handler from the sender of the work item (an actor
+    /// scope of actor type sender, ES_WftAuthScope).
+    /// </summary>
+    public bool HasWorkflowSender(string rtId)
+    {
+        ClearErr();
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RtId", rtId);
+        ps.SetInt(1, "ScopeType", (int)CESEnum_wfScopeType.Actor);
+        ps.SetInt(2, "actorType", (int)CESEnum_wftActorType.sender);
+        IESRecordset rs = m_oDba.ExecQuery("select 1 from ES_WftAuthScope s, ES_WfTask t where s.tId = t.TId and t.RtId = ? and s.ScopeType = ? and s.actorType = ?", ps);
+        return rs != null && rs.rowCount > 0;
+    }
+
+    /// <summary>
     /// The task tId of the workflow of rtId; with tId 0, its start task. Null, with the error set, when there is none.
     /// </summary>
     public cWfTask GetWfTask(string rtId, int tId)
