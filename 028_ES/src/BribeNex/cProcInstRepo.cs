@@ -904,7 +904,7 @@ using System.Web;
 			{
 				this.gxi = new ESCasePic();
 				this.gxi.JoinTrans(this);
-				this.gxi.MakeShadow();
+				this.gxi.cak();
 			}
 		}
 		
