@@ -516,7 +516,7 @@ using System.Web;
                             RepCase.RtId = WtBefTask.RtIdNew;
                             RepCase.Filler = OpOperator;
                             RepCase.LstFiller = OpOperator;
-                            RepCase.State = CESEnum_caseState.normal;
+                            RepCase.State = (int)CESEnum_caseState.normal;
                             RepCase.Desc = CaseDesc;
                             this.gxe.AddCase(ref RepCase, false);
                             NewWi = this._CreateWi(OpOperator, TmplTask, wiId, WhichWfId, rcId, WiIds[SelfAccCond], DestTasks[SelfAccCond],
