@@ -373,6 +373,42 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The fields whose data task tId deletes (ES_WftFld.DelData), as a comma list: restoring the data saved at
+    /// the task leaves them out.
+    /// </summary>
+    internal string GetDelDataFldIds(int tId, string rtId)
+    {
+        string ids = "";
+        cWftFlds flds = new cWftFlds();
+        InitWftFlds(rtId, tId, ref flds);
+        foreach (CESType_wftFld fld in flds)
+        {
+            if (fld.DelData)
+                Pubfunc.f_appItemToList(fld.RtfId.ToString(), ref ids, ",");
+        }
+        return ids;
+    }
+
+    /// <summary>
+    /// The fields whose values name the handlers of task tId (its by-field actor scopes in ES_WftAuthScope, whose
+    /// ids stand in UserIds), merged into rtfIds.
+    /// </summary>
+    public bool GetActorFldIds(int tId, ref string rtfIds)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetInt(0, "tId", tId);
+        where.SetInt(1, "ScopeType", (int)CESEnum_wfScopeType.byField);
+        IESRecordset rs = m_oDba.SelectTable("ES_WftAuthScope", "UserIds", where);
+        while (rs != null && !rs.eof)
+        {
+            Pubfunc.f_mergeSet(rs.get_fieldsText("UserIds"), ref rtfIds, ',');
+            rs.MoveNext();
+        }
+        return true;
+    }
+
+    /// <summary>
     /// The field settings of task tId (ES_WftFld).
     /// </summary>
     public void InitWftFlds(string rtId, int tId, ref cWftFlds flds)
