@@ -20,7 +20,7 @@ using ESCore;
 		{
 			bool flag = false;
 			this.ClearErr();
-			this.adc();
+			this.ResetMsgOp();
 			// A zero user id on the instance is replaced by the caller's userId, so callers
 			// without a session must pass one.
 			bool flag2 = this.yj.UserId == 0;
@@ -868,7 +868,7 @@ using ESCore;
 			cTmpRepo.Connect(this.m_oConnState, "", "");
 			cTmpRepo.PrepareLocalTemplate(this.yn, rtId);
 			this.ada();
-			this.abt();
+			this.EnsureRuleAgent();
 			this.yn.dgs();
 			this.ym.afi = rtId;
 			this.abf();
