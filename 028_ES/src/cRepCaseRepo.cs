@@ -231,7 +231,7 @@ public class cRepCaseRepo : BOSet
         MainTable.SetFldValue("OpenBy", 0);
         MainTable.SetFldValue("OpenByName", "");
         MainTable.SetFldValue("OpenBySesId", "");
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("OpenState,OpenBy,OpenByName,OpenBySesId")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>The task's cleared fields leave the case unfilled again: its last filler is cleared.</summary>
@@ -241,7 +241,7 @@ public class cRepCaseRepo : BOSet
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
         MainTable.SetFldValue("LstFillDate", DateTime.Now);
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("LstFillDate")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>Before a case is submitted again (its work item undone) it is set back to state 0.</summary>
@@ -250,7 +250,7 @@ public class cRepCaseRepo : BOSet
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
         MainTable.SetFldValue("State", 0);
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("State")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>After a template's data is deleted its cases are no longer open.</summary>
@@ -262,7 +262,60 @@ public class cRepCaseRepo : BOSet
         MainTable.SetFldValue("OpenBy", 0);
         MainTable.SetFldValue("OpenByName", "");
         MainTable.SetFldValue("OpenBySesId", "");
-        if (!MainTable.Update(true)) ThrowError(MainTable.ErrInfo);
+        if (!MainTable.UpdateByFilter("OpenState,OpenBy,OpenByName,OpenBySesId")) ThrowError(MainTable.ErrInfo);
+    }
+
+    /// <summary>
+    /// Saves the cell formats of the case's special fields (local case_format under kk) as those
+    /// of case rcId (ES_CaseFormat); an existing case's are replaced unless ifAdd.
+    /// </summary>
+    public void si(string kk, string rcId, bool ifAdd)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "rcId", rcId);
+        string sql = "delete from ES_CaseFormat where rcId=?";
+        if (!ifAdd && !m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+        IDBAccessor local = DBHelper.CreateDba2Local(m_sLocalDbKey, "");
+        cESParams lp = new cESParams();
+        lp.SetText(0, "kk", kk);
+        using (IESRecordset rs = local.ExecQuery("select rtfId,r,c,sh,data from case_format where kk=?", lp))
+        {
+            if (rs == null) ThrowError(local.errDescription);
+            while (!rs.eof)
+            {
+                cESParams v = new cESParams();
+                v.SetText(0, "rcId", rcId);
+                v.SetInt(1, "rtfId", rs.get_fieldsInt("rtfId"));
+                v.SetInt(2, "r", rs.get_fieldsInt("r"));
+                v.SetInt(3, "c", rs.get_fieldsInt("c"));
+                v.SetInt(4, "sh", rs.get_fieldsInt("sh"));
+                v.SetText(5, "data", rs.get_fieldsText("data"));
+                v.SetDate(6, "UpdTime", DateTime.Now);
+                sql = "insert into ES_CaseFormat (rcId,rtfId,r,c,sh,data,UpdTime) values (?,?,?,?,?,?,?)";
+                if (!m_oDba.ExecSql(ref sql, v)) ThrowError(m_oDba.errDescription);
+                rs.MoveNext();
+            }
+        }
+    }
+
+    /// <summary>Whether case rcId is checked out (open) by the session sesId.</summary>
+    public void sc(string rcId, string sesId, ref bool checkedBySession)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RcId", rcId);
+        MainTable.SetFilter("OpenState", 1);
+        MainTable.SetFilter("OpenBySesId", sesId);
+        if (!MainTable.GetOne("RcId")) ThrowError(MainTable.ErrInfo);
+        checkedBySession = MainTable.RecordNum > 0;
+    }
+
+    /// <summary>After a template's workflow is removed its cases are bound to no work item.</summary>
+    public void sk(string rtId)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RtId", rtId);
+        MainTable.SetFldValue("WiId", "");
+        if (!MainTable.UpdateByFilter("WiId")) ThrowError(MainTable.ErrInfo);
     }
 
     /// <summary>The template's case ids as a comma list.</summary>

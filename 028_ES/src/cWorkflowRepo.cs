@@ -30,6 +30,21 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// Whether a task of the workflow of rtId takes its handler from the sender of the work item (an actor
+    /// scope of actor type sender, ES_WftAuthScope).
+    /// </summary>
+    public bool HasWorkflowSender(string rtId)
+    {
+        ClearErr();
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RtId", rtId);
+        ps.SetInt(1, "ScopeType", (int)CESEnum_wfScopeType.Actor);
+        ps.SetInt(2, "actorType", (int)CESEnum_wftActorType.sender);
+        IESRecordset rs = m_oDba.ExecQuery("select 1 from ES_WftAuthScope s, ES_WfTask t where s.tId = t.TId and t.RtId = ? and s.ScopeType = ? and s.actorType = ?", ps);
+        return rs != null && rs.rowCount > 0;
+    }
+
+    /// <summary>
     /// The task tId of the workflow of rtId; with tId 0, its start task. Null, with the error set, when there is none.
     /// </summary>
     public cWfTask GetWfTask(string rtId, int tId)
@@ -355,6 +370,42 @@ public class cWorkflowRepo : BOSet1
                 Pubfunc.f_appItemToList(fld.RtfId.ToString(), ref ids, ",");
         }
         return ids;
+    }
+
+    /// <summary>
+    /// The fields whose data task tId deletes (ES_WftFld.DelData), as a comma list: restoring the data saved at
+    /// the task leaves them out.
+    /// </summary>
+    internal string GetDelDataFldIds(int tId, string rtId)
+    {
+        string ids = "";
+        cWftFlds flds = new cWftFlds();
+        InitWftFlds(rtId, tId, ref flds);
+        foreach (CESType_wftFld fld in flds)
+        {
+            if (fld.DelData)
+                Pubfunc.f_appItemToList(fld.RtfId.ToString(), ref ids, ",");
+        }
+        return ids;
+    }
+
+    /// <summary>
+    /// The fields whose values name the handlers of task tId (its by-field actor scopes in ES_WftAuthScope, whose
+    /// ids stand in UserIds), merged into rtfIds.
+    /// </summary>
+    public bool GetActorFldIds(int tId, ref string rtfIds)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetInt(0, "tId", tId);
+        where.SetInt(1, "ScopeType", (int)CESEnum_wfScopeType.byField);
+        IESRecordset rs = m_oDba.SelectTable("ES_WftAuthScope", "UserIds", where);
+        while (rs != null && !rs.eof)
+        {
+            Pubfunc.f_mergeSet(rs.get_fieldsText("UserIds"), ref rtfIds, ',');
+            rs.MoveNext();
+        }
+        return true;
     }
 
     /// <summary>

@@ -377,7 +377,7 @@ using System.Collections.Generic;
             bool inTrans = false;
             bool hasPics = false;
             ClearErr();
-            adc();
+            ResetMsgOp();
             try
             {
                 // acz runs before the transaction starts; its result decides whether pictures are
@@ -553,7 +553,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewCase)
                             {
-                                ach(ref result, rs, rule, kk, userId, rcId, isLocal, recursive);
+                                Save2Excel(ref result, rs, rule, kk, userId, rcId, isLocal, recursive);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleUpd || rule.RuleType == Enum_RuleType.eRuleInsDetail)
                             {
@@ -569,7 +569,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewWord)
                             {
-                                aci(ref result, rs, rule, kk, isLocal);
+                                Save2Word(ref result, rs, rule, kk, isLocal);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleWebApiWriter)
                             {
@@ -793,7 +793,7 @@ using System.Collections.Generic;
             }
             ESTmpWordRepo wordRepo = new ESTmpWordRepo();
             wordRepo.Connect(st, "", "");
-            wordRepo.dcm(yn, rtId);
+            wordRepo.CreateTmpData(yn, rtId);
             ESRtTableRepo repo = new ESRtTableRepo();
             ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, false, false);
             if (tables == null)
