@@ -418,7 +418,7 @@ public partial class cESM : BaseDBOperator
             // Recordsets are read by position, so rtts must be in the same order GetRtData used
             // when it filled dba.
             var rs = dba.get_rsListItem(listIndex);
-            Dictionary<string, string> refName = this.GetRefRtName(rs, rtts, "", false, false, rtt.Name);
+            Dictionary<string, string> refName = this.GetPicsToLocal(rs, rtts, "", false, false, rtt.Name);
             while (!rs.eof)
             {
                 // Each recordset holds rows for every requested record, so rows belonging to other

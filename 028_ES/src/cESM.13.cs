@@ -303,7 +303,7 @@ public partial class cESM: BaseDBOperator
         // fillState.FillFldIds is read only after this local data update and the rule lookup have
         // run.
         InitLockAndHiddenInf(rtId, userId, slrtId, false);
-        string ss = GetRuleFromCache(rtId, fillState.FillFldIds);
+        string ss = GetLockedFlds(rtId, fillState.FillFldIds);
         List<string> exceptFldIds = new List<string>();
 
         if (!string.IsNullOrEmpty(ss))

@@ -652,7 +652,7 @@ public partial class cESM : BaseDBOperator {
             cWorkflowRepo wftrepo = new cWorkflowRepo();
             wftrepo.Connect(localDba);
 
-            return wftrepo.hga(wftId, ref rtfIds);
+            return wftrepo.GetActorFldIds(wftId, ref rtfIds);
         }
 
         /// <summary>

@@ -606,10 +606,10 @@ using CLDBCommon;
                         {
                             //并行分支的其他工作项一并撤消
                             cWorkItems branches = new cWorkItems();
-                            wiRep.getNextWis(wi.SourceWiId, ref branches);
+                            wiRep.getNextWis(wi.prevWi, ref branches);
                             foreach (cWorkItem branch in branches)
                             {
-                                if (branch.WiId == wi.WiId || branch.WiId == wi.SourceWiId) continue;
+                                if (branch.WiId == wi.WiId || branch.WiId == wi.prevWi) continue;
                                 if (!wiSet.ContainsKey(branch.WiId))
                                 {
                                     wiSet.Add(branch.WiId, branch, 0);

@@ -75,7 +75,7 @@ public partial class cESM : BaseDBOperator
                 {
                     oTmpRepoe.PrepareLocalTemplate(this.yn, sKey);
 
-                    obRqs = this.aeb(sKey, iTId);
+                    obRqs = this.GetRuleQuerys(sKey, iTId);
 
                     yq = GetRtTables(sKey);
 
@@ -169,7 +169,7 @@ public partial class cESM : BaseDBOperator
 
                             if (bExeRQ)
                             {
-                                this.aec(obRqs, sKey, sRcId, sTName, iUserId, sWiIds, oRuleAgt);
+                                this.RunQryRule(obRqs, sKey, sRcId, sTName, iUserId, sWiIds, oRuleAgt);
                             }
                             
                             try
@@ -1125,7 +1125,7 @@ public partial class cESM : BaseDBOperator
                 {
                     if (i > 0) sfparam += ",";
                     sfparam += "?";
-                    DBHelper.SetColObject(ref ps, "v" + i.ToString(), args[i]);
+                    DBHelper.SetColObject(ref ps, "v" + i.ToString(), args[i], args[i] is int ? ESDataTypes.esInt : args[i] is double || args[i] is decimal ? ESDataTypes.esNumeric : args[i] is DateTime ? ESDataTypes.esDateTime : ESDataTypes.esString);
                 }
             }
             sfparam = "(" + sfparam + ")";

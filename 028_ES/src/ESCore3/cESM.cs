@@ -612,7 +612,7 @@ using CLDBCommon;
             string wTasks = "";
             cWorkflowRepo repo = new cWorkflowRepo();
             repo.Connect(m_oDba);
-            wTasks = repo.hgg(wfTId, rtId);
+            wTasks = repo.GetDelDataFldIds(wfTId, rtId);
             // Only tables with Created set get their data restored; fields collected by the
             // picture and link copies is passed to each.
             foreach (ESRtTable rt in yq)
