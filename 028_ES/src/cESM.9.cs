@@ -497,10 +497,25 @@ public partial class cESM : BaseDBOperator
     /// (GetAutoCommitDataXml: Data Id=RtfId v=value) are written over its fields, and the standard
     /// values of stdList (abm) filled in.
     /// </summary>
-    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null)
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, Dictionary<int, string> vals, List<cy> stdList, bool isImport)
+    {
+        // The field values (field id -> value) go in as the autoCommit data's Id/v elements.
+        XmlDocument doc = new XmlDocument();
+        doc.AppendChild(doc.CreateElement("Datas"));
+        foreach (KeyValuePair<int, string> kv in vals)
+        {
+            XmlElement data = doc.CreateElement("Data");
+            data.SetAttribute("Id", kv.Key.ToString());
+            data.SetAttribute("v", kv.Value);
+            doc.DocumentElement.AppendChild(data);
+        }
+        aeh(kk, rtId, rcId, wiId, userId, vals.Count > 0 ? doc.OuterXml : "", stdList, isImport);
+    }
+
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null, bool isImport = false)
     {
         yq = GetRtTables(rtId);
-        adk(kk, rtId, rcId, wiId);
+        adk(kk, rtId, rcId, wiId, isImport);
         zj.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
         zj.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
         if (!string.IsNullOrEmpty(autoCommitData))

@@ -171,6 +171,8 @@ namespace CommonLib
         Assign = 1,
         AssignInAuthScopes,
         InAuthScopes = 0,
+        /// <summary>No authorization type: a task whose auth was never set (none is stored).</summary>
+        None = -1,
     }
 
     //消息提示方式

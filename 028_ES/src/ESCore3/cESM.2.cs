@@ -587,8 +587,8 @@ using System.Security.Cryptography;
         public bool GetFpTmpFromCase(ESRtField f, ref string showContents, ref string fpTemplates)
         {
             // The method returns false before the error state is cleared when templates do not
-            // come from a case field.
-            if (f.FpTmpSource != (int)CESEnum_FpTmpSource.RepCaseField)
+            // come from a case field (FpTmpSource 1: FpTmpTable/FpTmpFld, as ESRtField writes them).
+            if (f.FpTmpSource != 1)
             {
                 return false;
             }
@@ -617,7 +617,7 @@ using System.Security.Cryptography;
                 {
                     // The binary field supplies the template table and column. Any other field is
                     // the display column.
-                    if (irs.get_fieldsInt("BaseType") == (int)CESEnum_BaseType.esBaseTypeBinary)
+                    if (irs.get_fieldsInt("BaseType") == (int)CESEnum_BaseType.esBaseTypeFpTmp)
                     {
                         tn = irs.get_fieldsText("tabRealName");
                         fn = irs.get_fieldsText("fldRealName");

@@ -249,7 +249,7 @@ using CLDBCommon;
                     oTask = oWf.Tasks.ItemById(int.Parse(arrId[i]));
                     // Steps with no authorization type get no Task element; if all are skipped,
                     // nextWfts stays "".
-                    if (oTask.Auth.AuthType!=CESEnum_wfAuthType. None)
+                    if (oTask.Auth.AuthType!=CESEnum_wfAuthType.None)
                     {
                         usersInTasks = "";
                         // GetSubParInfoBy_UserDept appends to these, so they must be reset for
@@ -535,7 +535,7 @@ using CLDBCommon;
                 string tName = oWi.TName;
                 string strTp = rtId;
                 string eventId = "8";
-                cRules oRule = abz(strTp, eventId, tId);
+                cRules oRule = GetCachedRules(strTp, eventId, tId);
                 ExecRules(oRule, rtId, rcId, ref delIds, ref saveResult, kk, yj.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
             }
             if (!string.IsNullOrEmpty(picIds))

@@ -9,8 +9,8 @@ using ESBasic;
     {
         public bool SaveTabFld(ref ESRtTables ts, ref ESRtField f)
         {
-            bool pkChanged = f.DBField.hlg;
-            bool idxChanged = f.DBField.hlh;
+            bool pkChanged = f.DBField.IsPk != f.DBField.IsPk_0;
+            bool idxChanged = f.DBField.IsStructChanged;
             ESDBIndexRepo oIdxRepo = new ESDBIndexRepo();
             ESDBIndexs idxs = new ESDBIndexs();
 
@@ -81,7 +81,7 @@ using ESBasic;
                 {
                     t.Fields.Remove(f.Name_0);
                     t.Fields.Add(f);
-                    renameSpec = RefreshFldRefs(f.DtName, "", f.Name_0 + ":" + f.Name, 0, "", t.Id, f.Id.ToString());
+                    renameSpec = RedefineRules(f.DtName, "", f.Name_0 + ":" + f.Name, 0, "", t.Id, f.Id.ToString());
                 }
 
                 bool bCommited = CommitTrans(ref bTrans);
@@ -91,7 +91,7 @@ using ESBasic;
 
                     if (!string.IsNullOrEmpty(renameSpec))
                     {
-                        oRepo.cpb(ref ts, renameSpec);
+                        oRepo.RefreshSpecs(ref ts, renameSpec);
                     }
 
                     if (t.Created && !f.IsVirtual)
@@ -211,7 +211,7 @@ using ESBasic;
                         }
                     }
 
-                    if (f.DBField.hlh)
+                    if (f.DBField.IsStructChanged)
                     {
                         Pubfunc.f_appItemToList(f.BaseFldId.ToString(), ref idxFldIds, ",", false);
                     }
@@ -281,7 +281,7 @@ using ESBasic;
                 string renameSpec = "";
                 if (!string.IsNullOrEmpty(renames))
                 {
-                    renameSpec = RefreshFldRefs(t.Name, t.Name_0, renames, t.DtId, baseFldIds, t.Id, fldIds);
+                    renameSpec = RedefineRules(t.Name, t.Name_0, renames, t.DtId, baseFldIds, t.Id, fldIds);
                 }
 
                 bool bCommited = CommitTrans(ref bTrans);
@@ -291,7 +291,10 @@ using ESBasic;
 
                     if (!string.IsNullOrEmpty(renameSpec))
                     {
-                        oTabRepo.ctq(ref ts, renameSpec);
+                        // The returned ids are field ids whose expressions the rename rewrote.
+                        ESRtFieldRepo fldRepo = new ESRtFieldRepo();
+                        fldRepo.JoinTrans(m_oDba);
+                        fldRepo.RefreshSpecs(ref ts, renameSpec);
                     }
 
                     if (t.Created)
@@ -371,7 +374,7 @@ using ESBasic;
                 }
 
                 string kkWkDir = DBHelper.GetKKWkDir(m_oConnState, "");
-                oRepo.bdt(rtId, kkWkDir, null);
+                oRepo.SaveTmpPics(rtId, kkWkDir, null);
 
                 if (!oRepo.IncrementVer(rtId))
                 {
