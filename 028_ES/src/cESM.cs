@@ -255,7 +255,7 @@ public partial class cESM : BaseDBOperator
 
         ESAttchFieldRepo repo = new ESAttchFieldRepo();
         repo.JoinTrans(this);
-        repo.bjb(refIds, refDBTableIds, tables);
+        repo.ReplaceDtOrDfNames(refIds, refDBTableIds, tables);
     }
 
     private void CommitRefInMbKpi(string refDBTableIds, string tables, int refTabId, string refFldIds)
@@ -570,7 +570,7 @@ public partial class cESM : BaseDBOperator
 
         ESQryRepo repo = new ESQryRepo();
         repo.JoinTrans(this);
-        repo.bhl(refIds, refDBTableIds, tables);
+        repo.UpdateLinkSpec(refIds, refDBTableIds, tables);
         return include;
     }
 
@@ -624,9 +624,9 @@ public partial class cESM : BaseDBOperator
         if (string.IsNullOrEmpty(refIds))
             return;
 
-        dk repo = new dk();
+        ESTmpBase repo = new ESTmpBase();
         repo.JoinTrans(this);
-        repo.daf(refIds, refDBTableIds, tables);
+        repo.GetFuncCfgCompResult(refIds, refDBTableIds, tables);
     }
 
     private void CommitRtLockExpr(string refDBTableIds, string tables, int refTabId, string refFldIds)
@@ -646,9 +646,9 @@ public partial class cESM : BaseDBOperator
         if (string.IsNullOrEmpty(refIds))
             return;
         
-        dk repo = new dk();
+        ESTmpBase repo = new ESTmpBase();
         repo.JoinTrans(this);
-        repo.dag(refIds, refDBTableIds, tables);
+        repo.GetRuleCompResult(refIds, refDBTableIds, tables);
     }
 
     private string ReDefine_GetSetDataRefs(Enum_DataRef_RefType refType, string refTabId, string refFldIds, 
@@ -825,7 +825,7 @@ public partial class cESM : BaseDBOperator
 
         ESTmpNoticeRepo repo = new ESTmpNoticeRepo();
         repo.JoinTrans(this);
-        repo.daz(refIds, refDBTableIds, tables);
+        repo._UpdateAllExpIdMapOperator(refIds, refDBTableIds, tables);
     }
 
     private void CommitCmdQry(string refDBTableIds, string tables, int refTabId, string include)
