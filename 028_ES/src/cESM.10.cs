@@ -21,7 +21,7 @@ public partial class cESM : BaseDBOperator {
 		EnsureRuleAgent();
 		yn.dgs();
 		ym.afi = sUnionId_;
-		abf();
+		SaveLockAndHiddenInf();
 		//取得联增数据所属的模板
 		yq = GetRtTables(sUnionId_);
 

@@ -372,7 +372,7 @@ public partial class cESM : BaseDBOperator
         {
             ESRtFieldRepo eSRtFieldRepo = new ESRtFieldRepo();
             eSRtFieldRepo.Connect(this.localDba);
-            attRtFields = eSRtFieldRepo.coo(attRtfIds);
+            attRtFields = eSRtFieldRepo.GetFields(attRtfIds);
         }
         int rowCount = rs.rowCount;
         // One mail id is reserved per recordset row up front, and emIds[row] relies on row
@@ -464,7 +464,7 @@ public partial class cESM : BaseDBOperator
                     // An existing PDF is reused; otherwise a conversion is attempted. If
                     // conversion fails, the original file and name are attached instead.
                     pdfFile = attFile.Replace(fileExt, ".pdf");
-                    if (File.Exists(pdfFile) || PdfOperator.Excel2PDF(attFile, pdfFile))
+                    if (File.Exists(pdfFile) || SpireHelper.SpireHelper.Excel2PDF(attFile, pdfFile))
                     {
                         attTable.SetFldBlob("XLsFile", pdfFile, row);
                         attTable.SetFldValue("FileName", attName.Replace(fileExt, ".pdf"), row, false, null, Enum_FldValueState.normal, true);

@@ -182,60 +182,6 @@ public partial class cESM : BaseDBOperator
 		}
 	}
 
-	private cRuleQrys GetRuleQuerys(string rtId, int wftId)
-	{
-		cRuleQryRepo cRuleQryRepo = new cRuleQryRepo();
-		cRuleQryRepo.Connect(m_oConnState, "");
-		CESType_FilterRule cESType_FilterRule = new CESType_FilterRule();
-		cESType_FilterRule.rtIds = rtId;
-		cESType_FilterRule.wftId = wftId;
-		cESType_FilterRule.Op = 7.ToString();
-		cESType_FilterRule.RuleType = 0.ToString();
-		cRuleQrys cRuleQrys = cRuleQryRepo.GetAll(cESType_FilterRule);
-		if (cRuleQrys == null)
-		{
-			// A null result means the query failed. An empty set is valid and is returned as is.
-			ThrowError(cRuleQryRepo.ErrInfo);
-		}
-		return cRuleQrys;
-	}
-
-	private void RunQryRule(cRuleQrys rules, string rtIds, string passing_wiId, string saveFromName, int saveUserId, string passing_stdIds, cRuleAgent ruleAgent)
-	{
-		// A null or empty rule set leaves the agent untouched.
-		if (rules == null || rules.Count == 0)
-		{
-			return;
-		}
-		// The agent is shared across items. Resetting it before and after keeps rules and state
-		// from one item out of the next.
-		ruleAgent.Reset();
-		ruleAgent.InitForApp(rtIds, saveUserId, passing_wiId, passing_stdIds, saveFromName, null, null, true);
-		for (int i = 0; i < rules.Count; i++)
-		{
-			ruleAgent.AppendRuleObj(rules.Item(i), true);
-		}
-		cRuleQry cRuleQry = null;
-		bool stopMe = false;
-		string passingString = "";
-		int itemId = 0;
-		while (!ruleAgent.IsEmpty)
-		{
-			cRuleBase aRule = null;
-			ruleAgent.Pop(ref aRule);
-			cRuleQry = (cRuleQry)aRule;
-			// A rule with an empty condition always runs. Otherwise it runs only when its
-			// condition is true for this item.
-			if (cRuleQry.ExecConSpec.Length <= 0 || ruleAgent.AnswerIsTrue(cRuleQry.ExecConSpec, rtIds, passing_wiId, passing_stdIds, saveFromName))
-			{
-				// The same variable is passed to three ref outputs, so none of them is read
-				// afterwards.
-				ruleAgent.ApplyQry(false, ref stopMe, ref stopMe, ref passingString, ref stopMe, ref itemId, false);
-			}
-		}
-		ruleAgent.Reset();
-	}
-
 	/// <summary>
 	/// Returns true only when this field's auto ID is set to regenerate on field change, it has
 	/// bound fields, every bound field is filled (if NoBindNoId is set), the stored ID is still

@@ -871,7 +871,7 @@ using ESCore;
 			this.EnsureRuleAgent();
 			this.yn.dgs();
 			this.ym.afi = rtId;
-			this.abf();
+			this.SaveLockAndHiddenInf();
 			this.yq = this.GetRtTables(rtId);
 			string[] array = wiIds.Split(new char[]
 			{
