@@ -9,7 +9,7 @@ using CLDBCommon;
 /// Deletions made while a batch is open (cak) wait for ApplyDelete; EndBatch closes the batch and
 /// ClearBatch drops it.
 /// </summary>
-public class ESCasePic : BOSet
+public partial class ESCasePic : BOSet
 {
     private bool inBatch;
     private readonly List<string> delRcIds = new List<string>();

@@ -594,7 +594,7 @@ using Newtonsoft.Json;
             {
                 ClearErr();
                 // Errors come back as an empty path with the error set.
-                this.zj.cbr(kk, no, out dir, isFromNo,false);
+                this.zj.cbr(kk, no, ref dir, isFromNo, false);
                 return dir;
             }
             catch (Exception e)
