@@ -668,3 +668,9 @@ using Newtonsoft.Json;
 
     }
 
+
+    /// <summary>Ids of the built-in barcode standards (ES_FillStd.BuiltInId): webLink encodes its bound values as a web link.</summary>
+    public enum CESEnum_SysBarCodeType
+    {
+        webLink = 1,
+    }
