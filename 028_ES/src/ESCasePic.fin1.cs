@@ -74,6 +74,19 @@ public partial class ESCasePic
     }
 
     /// <summary>
+    /// The system password as the file server's "system" login takes it: the SM3 digest that
+    /// ES_SysInfo.SysPwd keeps SM4-encrypted (ESSysSettingRepo.CheckPwd accepts it as the md5 form).
+    /// </summary>
+    public string cbl()
+    {
+        ESSysSettingRepo repo = new ESSysSettingRepo();
+        repo.Connect(this.m_oConnState);
+        cESSysSetting setting = repo.GetOne();
+        if (setting == null) ThrowError(repo.ErrInfo);
+        return string.IsNullOrEmpty(setting.SysPwd) ? "" : DBHelper.DecryptSM4(setting.SysPwd, "");
+    }
+
+    /// <summary>
     /// Inserts the pictures (arrPl[0, 0..picCount-1]) and links (arrPl[1, 0..linkCount-1]) of
     /// cases with their files (sourcePath).
     /// </summary>
