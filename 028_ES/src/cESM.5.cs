@@ -481,7 +481,7 @@ using CLDBCommon;
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
                     // Runs only after a successful commit. The download list is delWiIds plus
                     // wiId, e.g. "7,9" and "5" give "7,9,5".
-                    AddDowloadAll(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
+                    aex(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
                 }
                 return fh;
             }
