@@ -168,13 +168,13 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
 
             if (cx.IsNew())
             {
-                if (!Add(useTrans: true, returnSql: true))
+                if (!Add(commit: true))
                 {
                     SetErr(ErrInfo);
                     return false;
                 }
             }
-            else if (!Update(useTrans: true, returnSql: false))
+            else if (!Update(commit: true))
             {
                 SetErr(ErrInfo);
                 return false;
@@ -238,7 +238,7 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
     {
         ClearValuesAndFilter();
         MainTable.SetFilter("ClassId", classId);
-        if (!MainTable.GetOne(gFldts: "ClassName"))
+        if (!MainTable.GetOne(getFlds: "ClassName"))
         {
             SetErr(MainTable.ErrInfo);
             return false;
@@ -253,13 +253,13 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
         MainTable.SetFilter("SuperId", classId);
         if (!MainTable.GetList(false))
         {
-            SetErr(Enum_ESErrNumber.ProcDataError_DbFailed, className);
+            SetErr((int)Enum_ESErrNumber.ProcDataError_DbFailed, className);
             return false;
         }
         // A class with children cannot be deleted; the children must be removed or moved first.
         if (MainTable.RecordNum > 0)
         {
-            SetErr(Enum_ESErrNumber.ClassHasChild);
+            SetErr((int)Enum_ESErrNumber.ClassHasChild);
             return false;
         }
         bool mustCommit = false;
@@ -274,7 +274,7 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
             bool ret = CommitTrans(ref mustCommit); //必须先提交，否则日志表owner等字段无法获得主表的值
             if (ret)
             {
-                LogAction(Enum_ESErrNumber.Doc_CaxWriterClassDeleteSucc, GetErrMsg(Enum_ESErrNumber.Doc_CaxWriterClassDeleteSucc, className));
+                LogAction((int)Enum_ESErrNumber.Doc_CaxWriterClassDeleteSucc, GetErrMsg((int)Enum_ESErrNumber.Doc_CaxWriterClassDeleteSucc, className));
             }
             return ret;
         }

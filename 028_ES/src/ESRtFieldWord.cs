@@ -82,7 +82,7 @@ public class ESRtFieldWord : BOItem
     public bool DefChanged_
     {
         // Save reads this to decide whether the physical column type must be altered.
-        get { return baseField.hli; }
+        get { return baseField.modiDesign_v; }
     }
     /// <summary>
     /// if the field is an auto-increasing one.

@@ -462,7 +462,7 @@ public class ESRtTableRepo : BOSet
             bool res = CommitTrans(ref inTrans);
             if(res)
             {
-                x.SaveFldStdId();
+                x.__n280381b4c8703632d91e387f();
                 x.Created = createIt;
             }
             return res;
@@ -760,7 +760,7 @@ public class ESRtTableRepo : BOSet
 		string prtFld = "";
 		bool forPrt = false;
 		string condBase = "";
-		rttCur.MakeCondBase("dt", ref prtFld, ref forPrt, ref condBase, st.dbmsType);
+		rttCur.JoinENull("dt", ref prtFld, ref forPrt, ref condBase, st.dbmsType);
 		bool joinRepCaseTb = false;
 		if (!string.IsNullOrEmpty(columnsXml))
 		{
@@ -1090,7 +1090,7 @@ public class ESRtTableRepo : BOSet
 			bool res = CommitTrans(ref inTrans);
             if (res)
             {
-                x.SaveFldStdId();
+                x.__n280381b4c8703632d91e387f();
             }
             return res;
 		}
@@ -1892,7 +1892,7 @@ public class ESRtTableRepo : BOSet
 			}
 			if (!string.IsNullOrEmpty(picCondIds))
 			{
-				rtFieldRepo.UpdateCondFlds(fld.RttId, picCondIds, replaceDtName);
+				rtFieldRepo.UpdateNotNullConds(fld.RttId, picCondIds, replaceDtName);
 			}
 			if (fldErr)
 			{
@@ -1913,7 +1913,7 @@ public class ESRtTableRepo : BOSet
 				ESRtField bfld;
 				foreach (System.Xml.XmlElement node in wfFlds.ChildNodes)
 				{
-					wa = ESAttchField.FromXmlElement(node, t.RtId, t.Id, t);
+					wa = ESAttchField.Load_BO_Xml(node, t.RtId, t.Id, t);
 					t.AttchFields.Add(wa);
 					if (wa.BindRtfId == 0)
 					{
@@ -2060,7 +2060,7 @@ public class ESRtTableRepo : BOSet
 				fld.DtRefName = x.RefName;
 			}
             id = fld.BaseFldId;
-			fld.FromXmlNode(node1);
+			fld.m_Read(node1);
 			if (dtRenamed)
 			{
 				if (x.Name != x.Name_0)
@@ -2112,7 +2112,7 @@ public class ESRtTableRepo : BOSet
 				res = UpdateFlds(ref x, false, null, !(tab0==null));
                 if (res)
                 {
-                    x.SaveFldStdId();
+                    x.__n280381b4c8703632d91e387f();
                 }
             }
 			if (!res)
@@ -2409,10 +2409,6 @@ public class ESRtTableRepo : BOSet
 		{
 			EndTrans(inTrans);
 		}
-	}
-	internal bool FillApiDtNames_(ref ESRtTables ts, string rtId)
-	{
-		return rtFieldRepo.FillApiDtNames_(ref ts, rtId);
 	}
 	internal void Create_BigTempTable_(ESRtTable t, CLDBCommon.IDBAccessor dba)
 	{
@@ -2953,7 +2949,7 @@ public class ESRtTableRepo : BOSet
 	}
 	private void GetMoreInfo4Export_(ref ESRtTable t,ESRtTables ts)
 	{
-		t.InitExportInfo();
+		t.OpMergeFld();
 		// init
 		ESDBTableRepo edtrepo = new ESDBTableRepo();
 		edtrepo.Connect(m_oDba);
@@ -2968,16 +2964,16 @@ public class ESRtTableRepo : BOSet
 				{
 					ThrowError(edtrepo.ErrInfo);
 				}
-				fld.fpTmpTableName = edt.Name;
+				fld.m_FpTmpTable = edt.Name;
 				fld0 = edt.Fields.ItemById(fld.FpTmpFldId);
 				if (fld0 != null)
 				{
-					fld.fpTmpFldName = fld0.Name;
+					fld.m_FpTmpFld = fld0.Name;
 				}
 				fld0 = edt.Fields.ItemById(fld.ShowFld);
 				if (fld0 != null)
 				{
-					fld.fpShowFldName = fld0.Name;
+					fld.m_ShowFld = fld0.Name;
 				}
 			}
 		}
@@ -3031,7 +3027,7 @@ public class ESRtTableRepo : BOSet
 			Enum_LinkType aLinkType = _links[_links1];
 			foreach (ESRtFldLink lk in _links1)
 			{
-				lk.LinkParaDesc = "";
+				lk.LinkParaRaw = "";
 				foreach (string s in lk.LinkPara.Split(','))
                 {
                     newExp = s;
@@ -3062,7 +3058,7 @@ public class ESRtTableRepo : BOSet
 							newExp = newExp.Replace(fldId0.ToString(), fldLinked.DtName + "." + fldLinked.Name);
 							break;
 					}
-					Pubfunc.f_appItemToList(newExp, ref lk.LinkParaDesc);
+					Pubfunc.f_appItemToList(newExp, ref lk.LinkParaRaw);
 				}
 			}
 			if (aLinkType == Enum_LinkType.eLinkToURL)
@@ -3095,12 +3091,12 @@ public class ESRtTableRepo : BOSet
             dataDomain = dataDomains.Item(fld.DataType);
             if (dataDomain != null)
             {
-                fld.DBField.DomainDataDec = dataDomain.DataDec;
-                fld.DBField.DomainDataLen = dataDomain.DataLen;
-                fld.DBField.DomainDescription = dataDomain.Description;
-                fld.DBField.DomainMatchPattern = dataDomain.MatchPattern;
-                fld.DBField.DomainOtherCanDesign = dataDomain.OtherCanDesign;
-                fld.DBField.DomainPreDefined = dataDomain.PreDefined;
+                fld.DBField.DataDec = dataDomain.DataDec;
+                fld.DBField.DataLen = dataDomain.DataLen;
+                fld.DBField.Description = dataDomain.Description;
+                fld.DBField.MatchPattern = dataDomain.MatchPattern;
+                fld.DBField.OtherCanDesign = dataDomain.OtherCanDesign;
+                fld.DBField.PreDefined = dataDomain.PreDefined;
             }
         }
         //Standards
@@ -3342,7 +3338,7 @@ public class ESRtTableRepo : BOSet
                             }
                         }
                     }
-                    if(fld.StdType==CESEnum_StdType.std2dBarcode && fld.FldStdList[0].LinkType != Enum_LinkType.enolink)
+                    if(fld.StdType==CESEnum_StdType.std2dBarcode && fld.FldStdList[0].LinkType != CesEnum_2dBarcodeLinkType.None)
                     {
                         fotherTs = GetRtTablesOnRt(fld.FldStdList[0].LinkRtId);
                         foreach(ESRtFldStd_BindTo bdTo in fld.FldStdList[0].BindList)

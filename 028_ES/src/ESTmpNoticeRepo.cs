@@ -115,7 +115,7 @@ public class ESTmpNoticeRepo : BOSet
         x.AppId = MainTable.GetFldValue<int>("AppId", row);
         x.Expr = MainTable.GetFldValue<string>("Expr", row);
         // Keeps the loaded expression so Save can tell whether Expr was edited.
-        x.dau = x.Expr;
+        x.tep = x.Expr;
         x.Spec = MainTable.GetFldValue<string>("Spec", row);
         x.ExpHasSysDate = MainTable.GetFldValue<int>("ExpHasDate", row) == 0 ? false : true;
         x.HasEndTime = MainTable.GetFldValue<int>("HasEndTime", row) == 0 ? false : true;
@@ -229,9 +229,9 @@ public class ESTmpNoticeRepo : BOSet
         {
             ESType_RuleRelation ruleRelationRcCond = new ESType_RuleRelation();
             // The spec is regenerated only on insert or when Expr differs from the value loaded
-            // into dau. If nothing changed, the relation lists passed below come from a newly
+            // into tep. If nothing changed, the relation lists passed below come from a newly
             // built ESType_RuleRelation.
-            bool bExprChged = bIsInsert || x.Expr != x.dau;
+            bool bExprChged = bIsInsert || x.Expr != x.tep;
             if (bExprChged)
             {
                 _GenNExprSpec(ref x, ref ruleRelationRcCond, refIdMapOperator);
@@ -266,7 +266,7 @@ public class ESTmpNoticeRepo : BOSet
             if (bRet)
             {
                 //重新获取更新公共区的数据
-                x._ResetReferDataSchema();
+                x.__n280381b4c8703632d91e387f();
                 this.LogAction(bIsInsert ? 41503 : 41505, "", CESEnum_AppNo.SysConsole, CESEnum_LogType.UserOperation);
             }
             return bRet;

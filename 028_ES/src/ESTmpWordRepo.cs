@@ -152,7 +152,7 @@ public class ESTmpWordRepo : cBORepo
             if (x.ObjId == t.GetFldValue<int>("ObjId", r))
             {
                 x.RtNo = t.GetFldValue<string>("RtNo", r);
-                x.No_0 = x.RtNo;
+                x.checkoutRowNoSn = x.RtNo;
                 x.RtName = t.GetFldValue<string>("RtName", r);
                 x.Name_0 = x.RtName;
                 x.RtId = t.GetFldValue<string>("RtId", r);
@@ -265,7 +265,7 @@ public class ESTmpWordRepo : cBORepo
         BOTable t = SubTable("ES_TmpWord");
         t.SetFldValue("RtId", x.RtId, x.RtId_0, r);
         t.SetFldValue("ObjId", x.ObjId, r);
-        t.SetFldValue("RtNo", x.No, x.No_0, r);
+        t.SetFldValue("RtNo", x.No, x.checkoutRowNoSn, r);
         t.SetFldValue("RtName", x.Name, x.Name_0, r);
         t.SetFldValue("ClassId", x.ClassId, r);
         // A template already in the database has its version raised by the database itself:
@@ -752,7 +752,7 @@ public class ESTmpWordRepo : cBORepo
         {
             ESTmpClassRepo crepo = new ESTmpClassRepo();
             crepo.Connect(this.m_oConnState);
-            classId = crepo.getClassIdByFullName(x.ClassFullName);
+            classId = crepo.GetClassIdByFullName(x.ClassFullName);
             x.ClassId = classId;
         }
 
@@ -777,7 +777,7 @@ public class ESTmpWordRepo : cBORepo
 
             bool r = CommitTrans(ref b);
             if (r)
-                x.setSaveType();
+                x.__n280381b4c8703632d91e387f();
             return r;
         }
         catch (System.Exception ex)
@@ -944,7 +944,7 @@ public class ESTmpWordRepo : cBORepo
                 // returns true.
                 if (ts.Count > 0)
                 {
-                    x.NamingRule.getNamingRuleSpec(ts);
+                    x.NamingRule.Desc2Spec(ts);
 
                     BeginTrans(ref b);
 
@@ -1003,7 +1003,7 @@ public class ESTmpWordRepo : cBORepo
                 r = CommitTrans(ref b);
 
             if (r)
-                x.setSaveType();
+                x.__n280381b4c8703632d91e387f();
             return r;
         }
         catch (System.Exception ex)

@@ -51,7 +51,7 @@ public class cTmpProp
     public bool DisableExlEventWhenStdListFill = false;
 
 
-    public CESEnum_ExportFileType ExportFileType = CESEnum_ExportFileType.exportNon;
+    public CESEnum_ExportFileType ExportFileType = CESEnum_ExportFileType.WordOrExcelOnly;
     public bool CalculationFormula = false;
     public bool CalculationFormulaUpd = false;
     public bool TimingSave = false;

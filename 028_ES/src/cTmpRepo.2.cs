@@ -222,10 +222,10 @@ public partial class cTmpRepo : cBORepo
             // format as extension, so that loads do not overwrite each other's file.
             string flagImagePath = Pubfunc.FileSpec(m_sSourceFilePath, Pubfunc.RandomNo()
                 + bo.WaterMarking.ImageFormat);
-            ESWaterMarking.SaveByteFile(imagePath, flagImagePath);
+            ESWaterMarking.SaveBase64Image(imagePath, flagImagePath);
             bo.WaterMarking.ImagePath = flagImagePath;
             // The image is kept both as a file path and as bytes read from the same source.
-            bo.WaterMarking.Image = ESWaterMarking.GetByteFile(imagePath);
+            bo.WaterMarking.Image = ESWaterMarking.Base64ToBitmap(imagePath);
         }
 
         bo.WaterMarking.ImgWidth = tbl1.GetFldValue<int>("ImgWidth", idx);
@@ -369,9 +369,9 @@ public partial class cTmpRepo : cBORepo
         // The add, property and CAX property tables are written after ES_Tmp, all using the same
         // RtId.
         SetTmpAdd_1(bo, sRtFileContent);
-        SetTmpProp_(bo);
+        SetPropValues(bo);
 
-        SetTmpCaxProp_(bo);
+        SetCaxPropValues(bo);
 
     }
 

@@ -661,7 +661,7 @@ public partial class cTmpRepo:cBORepo
     private void SetWaterMarkingValues(ESWaterMarking x, int row = 0)
     {
         BOTable tb = this.SubTable("ES_TmpWaterMarking");
-        tb.SetFldValue("RtId", x.RtId, x.cvd, row, null, Enum_FldValueState.normal, true, false);
+        tb.SetFldValue("RtId", x.RtId, x._RtId, row, null, Enum_FldValueState.normal, true, false);
         // The watermark row is tied to the whole template, with SheetId 0, and the UseFor value is
         // part of its key.
         tb.SetFldValue("SheetId", 0, 0, row, null, Enum_FldValueState.normal, true, false);
@@ -673,7 +673,7 @@ public partial class cTmpRepo:cBORepo
         tb.SetFldValue("WaterMarkingAngle", x.WaterMarking.Angle, row, false, null, Enum_FldValueState.normal, true, false, true);
         if (x.WaterMarking.Image != null)
         {
-            string imgStr = ESWaterMarking.cvf(x.WaterMarking.Image ,x.WaterMarking.ImageFormat);
+            string imgStr = ESWaterMarking.BitmapToBase64(x.WaterMarking.Image ,x.WaterMarking.ImageFormat);
             // An image that encodes to an empty string is stored as an explicit null, the same as
             // having no image at all, rather than as an empty blob.
             if (string.IsNullOrEmpty(imgStr))

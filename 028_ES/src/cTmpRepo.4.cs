@@ -362,7 +362,7 @@ public partial class cTmpRepo : cBORepo
                 LoadWaterMarking(ref cTmp.Prop.ESWaterMarking);
                 if (cTmp.Prop.WaterMarkingUseType == CESEnum_WaterMarkingUseType.custom)
                 {
-                    bdp(cTmp.RtId, ref cTmp.Prop.ESWaterMarking);
+                    FieldIdsToWordDesc(cTmp.RtId, ref cTmp.Prop.ESWaterMarking);
                 }
             }
             else

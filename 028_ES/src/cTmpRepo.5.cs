@@ -489,7 +489,7 @@ public partial class cTmpRepo : cBORepo
             return false;
         }
 
-        LoadSheetsFromDT(ref x);
+        Load_ES_TmpSheet(ref x);
         return true;
     }
 
@@ -633,7 +633,7 @@ public partial class cTmpRepo : cBORepo
             {
                 string[] viewAry = depViewIds.Split(',');
                 ESDBViewRepo viewRepo = new ESDBViewRepo();
-                viewRepo.Connect(ConnState);
+                viewRepo.Connect(m_oConnState);
                 for (int i = 0; i < viewAry.Length;i++ )
                 {
                     viewRepo.GetDependTmps(int.Parse(viewAry[i]), ref rtIds, ref rtNames);
@@ -697,8 +697,8 @@ public partial class cTmpRepo : cBORepo
         BOTable tb = frp.MainTable;
         tb.Connect(m_oDba);
         tb.SetFilter("RtId", rtId);
-        tb.SetFilter("State", (int)CESEnum_FieldState.normal);
-        tb.SetFilter("Style", (int)CESEnum_FieldStyle.simple);
+        tb.SetFilter("State", 1);
+        tb.SetFilter("Style", (int)CESEnum_TabStyle.simple);
         tb.SetFilter("IfPk", 1);
         // A false return means either a query error or no key field, and only the first sets the
         // error. Only normal, simple fields flagged IfPk count.

@@ -857,7 +857,7 @@ public partial class cTmpRepo : cBORepo
         if (simple)
         {
             acl = SubTable("ES_Rtts");
-            acl.SetFilter("Style", (int)Enum_RtStyleEx.eDesignOnly, "=");
+            acl.SetFilter("Style", (int)CESEnum_TabStyle.simple, "=");
         }
         if (withWorkflow)
         {

@@ -252,7 +252,7 @@ namespace ESCore
                 // unique among the ES_Tmp rows behind the requested permissions.
                 objmap.Add(objid,rtid);
             }
-            cDataRef oRef = new cDataRef();
+            ESDataRef oRef = new ESDataRef();
             // References are recorded through the same database access object as the table
             // updates, so they commit or fail together with them.
             oRef.JoinTrans(m_oDba);
@@ -302,7 +302,7 @@ namespace ESCore
 
                     // The reference is keyed by the permission's AuthId as text and also carries
                     // the object's RtId.
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInCustomQry, iAuthId.ToString(), oRuleRcId.Rela.RelaRtts, oRuleRcId.Rela.RelaRtfs, oRuleRcId.Rela.RelaDataTables, oRuleRcId.Rela.RelaDataFields, rtId);                   
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInCustomQry, iAuthId.ToString(), oRuleRcId.Rela.RelaRtts, oRuleRcId.Rela.RelaRtfs, oRuleRcId.Rela.RelaDataTables, oRuleRcId.Rela.RelaDataFields, rtId);                   
                 }
             }
             // Only the four expression columns are written. The rights flags in ES_Acl are left as
@@ -343,7 +343,7 @@ namespace ESCore
             if (MainTable.RecordNum == 0)
                 return;
 
-            cDataRef oRef = new cDataRef();
+            ESDataRef oRef = new ESDataRef();
             oRef.JoinTrans(m_oDba);
             // One instance serves every row and all three expression kinds. Usage, FilterCond, Dts
             // and JoinCond are all set again before each compile so no value carries over from the
@@ -387,7 +387,7 @@ namespace ESCore
                     // DependDate records whether the compiled expression depends on time: 1 if it
                     // does, 0 if not.
                     MainTable.SetFldValue("LockDependDate", oRuleChgState.TimeRelated ? 1 : 0, j);
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInLockExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
                 }
 
                 if (MainTable.GetFldValue<int>("IfLockDeleteByExp", j) == 1)
@@ -407,7 +407,7 @@ namespace ESCore
                     MainTable.SetFldValue("LockDeleteDts", oRuleChgState.Dts, j);
                     MainTable.SetFldValue("LockDeleteExpSpec", sExpRes, j);
                     MainTable.SetFldValue("LockDeleteDependDate", oRuleChgState.TimeRelated ? 1 : 0, j);
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
                 }
 
                 if (MainTable.GetFldValue<int>("IfHidByExp", j) == 1)
@@ -427,7 +427,7 @@ namespace ESCore
                     MainTable.SetFldValue("HidDts", oRuleChgState.Dts, j);                    
                     MainTable.SetFldValue("HidExpSpec", sExpRes, j);
                     MainTable.SetFldValue("HidDependDate", oRuleChgState.TimeRelated ? 1 : 0, j);
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInHidExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInHidExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
                 }
             }
 

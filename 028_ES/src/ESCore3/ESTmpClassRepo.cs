@@ -493,7 +493,7 @@ namespace ESCore3
                 this.MainTable.SetFilter("Path", string.Format("%.{0}.%", superId), "like");
             }
 
-            if (!this.MainTable.GetList(false, "", this.SqlHelper.AddSquareBrackets("Level,OrdNum", ',', DBMSType2)))
+            if (!this.MainTable.GetList(false, "", SqlHelper.AddSquareBrackets("Level,OrdNum", ',', DBMSType2)))
             {
                 this.SetErr(this.MainTable.ErrInfo);
                 return null;
@@ -585,7 +585,7 @@ namespace ESCore3
 
             if (!this.MainTable.CheckUnique(0, false))
             {
-                this.SetErr((int)CldbError.Conflict_Unique, this.MainTable.ErrDescription);
+                this.SetErr(this.MainTable.ErrInfo);
                 return false;
             }
             return true;

@@ -117,7 +117,7 @@ namespace ESCore3
                 return true;
             }
 
-            if(this.DelPwdType == CESEnum_PwdType.MD5)
+            if(this.DelPwdType == CESEnum_PwdType.IsMd5)
             {
                 return DelPwd.Equals(Pubfunc.MD5_Str(inputPwd), StringComparison.CurrentCultureIgnoreCase);
             }
@@ -318,7 +318,7 @@ namespace ESCore3
             catch (System.Exception e)
             {
                 this.SetErr(e);
-                this.SetErr((int)Enum_MsgId.fail_to_save, CESEnum_ErrType.BOSet, e.Message);
+                this.SetErr((int)Enum_MsgId.fail_to_save, CESEnum_ErrType.ProgramErr, e.Message);
                 return false;
             }
             finally

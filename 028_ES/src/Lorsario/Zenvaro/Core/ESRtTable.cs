@@ -927,7 +927,7 @@ namespace Lorsario.Zenvaro.Core
                 tableNode.SetAttribute("IfReadOnly", DT.ReadOnly ? "1" : "0");
                 tableNode.SetAttribute("Id", DT.Id.ToString());
 
-                root.AppendChild(Fields.xmlFieldNode(xmlDoc));
+                root.AppendChild(Fields.GetXml(xmlDoc));
 
                 if (this.AttchFields.Count > 0)
                 {
@@ -935,7 +935,7 @@ namespace Lorsario.Zenvaro.Core
 
                     foreach (ESAttchField _fld in this.AttchFields)
                     {
-                        attchNode.AppendChild(_fld.toXmlNode(xmlDoc, this));
+                        attchNode.AppendChild(_fld.GetBO_Xml(xmlDoc, this));
                     }
 
                     root.AppendChild(attchNode);

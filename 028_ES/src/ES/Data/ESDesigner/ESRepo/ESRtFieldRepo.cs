@@ -2500,7 +2500,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     // lookup. The newer attributes keep their defaults.
                     if (oCurFld.StdType == CESEnum_StdType.stdAutoId)
                     {
-                        oCurFld.AutoIdGen = idGen ? CesEnum_AutoIdGen.DefaultGenOnSave : default(CesEnum_AutoIdGen);
+                        oCurFld.AutoIdGen = idGen ? CesEnum_AutoIdGen.Save : default(CesEnum_AutoIdGen);
                     }
                 }
                 else
