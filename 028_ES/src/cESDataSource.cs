@@ -376,3 +376,13 @@ public class cESDataSources : BOList<cESDataSource>
     }
 
 };
+
+/// <summary>
+/// Kind of a data source: SQLAtHome is a database on the ES server's own SQL instance, reached
+/// without a linked server.
+/// </summary>
+public enum CESEnum_DSSubType : int
+{
+    NormalDB = 0,
+    SQLAtHome = 1,
+}

@@ -139,7 +139,7 @@ public class cWfTask
         // Notices is keyed by the numeric value of the notice type as a string. For example, a
         // value of 2 gives the key "2". A channel counts as enabled once any notice is stored
         // under its key.
-        get { return mNotices.ContainsKey(((int)ESEnum_RuleNtfType.MObile).ToString()); }
+        get { return mNotices.ContainsKey(((int)CESEnum_wftNoticeType.sms).ToString()); }
     }
 
     /// <summary>
@@ -147,7 +147,7 @@ public class cWfTask
     /// </summary>
     public bool IfSendNews
     {
-        get { return mNotices.ContainsKey(((int)ESEnum_RuleNtfType.NewsLetter).ToString()); }
+        get { return mNotices.ContainsKey(((int)CESEnum_wftNoticeType.news).ToString()); }
     }
 
     /// <summary>
@@ -155,12 +155,12 @@ public class cWfTask
     /// </summary>
     public bool IfSendEmail
     {
-        // Email counts as enabled for either external email or internal mail.
-        get { return mNotices.ContainsKey(((int)ESEnum_RuleNtfType.Email).ToString()) || mNotices.ContainsKey(((int)ESEnum_RuleNtfType.InnerMail).ToString()); }
+        // Email counts as enabled when a to-do or a done mail notice is stored.
+        get { return mNotices.ContainsKey(((int)CESEnum_wftNoticeType.Todo).ToString()) || mNotices.ContainsKey(((int)CESEnum_wftNoticeType.done).ToString()); }
     }
     public bool IfSendWxAndDing
     {
-        get { return mNotices.ContainsKey(((int)ESEnum_RuleNtfType.WxAndding).ToString()); }
+        get { return mNotices.ContainsKey(((int)CESEnum_wftNoticeType.wxAndding).ToString()); }
     }
     /// <summary>
     /// 标识是否可回收 ，对应ReturnType 
