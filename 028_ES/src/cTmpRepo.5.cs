@@ -678,7 +678,7 @@ public partial class cTmpRepo : cBORepo
                 return false;
             }
             //更新缓存
-            if (!IncrementCacheVer(rtId))
+            if (!TouchUpdateInfo(rtId))
             {
                 return false;
             }
