@@ -2410,6 +2410,10 @@ public class ESRtTableRepo : BOSet
 			EndTrans(inTrans);
 		}
 	}
+	internal bool RefreshSpecs(ref ESRtTables ts, string rtfIds)
+	{
+		return rtFieldRepo.RefreshSpecs(ref ts, rtfIds);
+	}
 	internal void Create_BigTempTable_(ESRtTable t, CLDBCommon.IDBAccessor dba)
 	{
 		// create the temp table
