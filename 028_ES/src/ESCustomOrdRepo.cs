@@ -177,7 +177,7 @@ public class ESCustomOrdRepo : BOSet
                 MainTable.SetFldValue("Ord", dic[rid], rNo);
                 rNo++;
             }
-            if (!Add(useTrans: true, returnSql: true))
+            if (!Add(commit: true))
             {
                 ThrowError(ErrInfo);
             }

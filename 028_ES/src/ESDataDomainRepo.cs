@@ -403,9 +403,9 @@ public class ESDataDomainRepo : BOSet
 			}
 
 
-			// ModCommit runs only after a successful add or commit.
+			// The saved-state snapshot is taken only after a successful add or commit.
 			if (bb)
-				x.ModCommit();
+				x.__n280381b4c8703632d91e387f();
 
 			return bb;
 		}

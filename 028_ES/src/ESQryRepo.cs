@@ -2669,7 +2669,7 @@ public class ESQryRepo : cBORepo
                 }
                 // The links collected above sit in qryFldLinksNew, the same object as
                 // qryFld.FldLinks.
-                qryFldLinkSpec= qryFldLinksNew.ckw(m_oConnState,  qryFld, ref rr,fromQryName,toQryName);
+                qryFldLinkSpec= qryFldLinksNew.GetLinkRtSpec(m_oConnState,  qryFld, ref rr,fromQryName,toQryName);
                
                 if (!r.SetDataRef(Enum_DataRef_RefType.eRefInOpCond,
                 fldId.ToString(),

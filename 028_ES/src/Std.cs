@@ -732,6 +732,15 @@ public class ESStd2dBarCode : StdBase
     }
 
     /// <summary>
+    /// A negative ClassId (no class chosen) is saved as 0, the root that ESStdClassRepo.GetIdByFullName
+    /// gives for an empty class path.
+    /// </summary>
+    internal void CheckClassIdValid()
+    {
+        if (ClassId < 0) ClassId = 0;
+    }
+
+    /// <summary>
     /// 设置第i个包段
     /// </summary>
     /// <param name="part"></param>

@@ -175,7 +175,7 @@ public class cDataFilterRepo : BOSet
         }
         // isDel stays true only when no sub-table filter was set. A failed read returns null,
         // while no matches give an empty collection.
-        if (!GetBo(false, isDel))
+        if (!__GetMtable(false, isDel))
         {
             return null;
         }

@@ -296,7 +296,8 @@ namespace CommonLib
         wiState_Wait,
         wiState_Open,
         wiState_Com,
-        wiState_No
+        wiState_No,
+        wiState_Any                 // to-do (open) items of a user's work-item tree
     }
 
     // 业务记录状态1

@@ -702,8 +702,8 @@ namespace ESBaseModel
             try
             {
                 //根据拆分符号分析短消息的内容.
-                string[] splitList = msg.Split(Pubfunc.SmPara_Sep[0]);
-                // Only the first character of SmPara_Sep splits. A command name followed by two
+                string[] splitList = msg.Split('#');
+                // Parts are split at '#', as in the SMS fill commands (ESSmCmdFillRepo). A command name followed by two
                 // values gives three parts, so paraNum is 2.
                 string cmdName = splitList[0];
                 if (string.IsNullOrEmpty(cmdName))

@@ -345,7 +345,7 @@ namespace ESCore3
                 this.Ds.dls(dsChgOldFullName, dsChgValue);
                 for (int i = 0; i < this.SubTabCount(); i++)
                 {
-                    this.GetSubTab(i).cky(dsChgOldFullName, dsChgValue);
+                    this.GetSubTab(i).ReplaceDtName(dsChgOldFullName, dsChgValue);
                 }
             }
 
