@@ -47,7 +47,7 @@ public class ESAgentSetRepo : BOSet
     {
         ESAgentSet x = new ESAgentSet();
         x.ClientID = MainTable.GetFldValue<int>("UserId", iIndex);
-        x.fullId = x.ClientID;
+        x.OldClientID = x.ClientID;
         x.style = MainTable.GetFldValue<int>("RevokeStyle", iIndex);
         x.BeginTime = MainTable.GetFldValue<DateTime>("BeginTime", iIndex);
         x.DueTime = MainTable.GetFldValue<DateTime>("DueTime", iIndex);

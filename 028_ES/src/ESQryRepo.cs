@@ -424,7 +424,7 @@ public class ESQryRepo : cBORepo
     {
         //BO -> BOTables
         cBO bo = (cBO)x;
-        bo.va(bo.DesignerIds, bo.DesignerNames, false, false, false);
+        bo.initDgnAcl(bo.DesignerIds, bo.DesignerNames, false, false, false);
         _SetBO0(ref bo);
 
         int rowId = 0;
@@ -704,7 +704,7 @@ public class ESQryRepo : cBORepo
     {
         try
         {
-            autoTaskRepo.blh(qry.TaskId);
+            autoTaskRepo._RemoveQueue(qry.TaskId);
             DateTime last = autoTaskRepo.GetLastPTime(qry.TaskId);
             // The next run is computed from the last run. If that time has already passed, it is
             // taken from now, so no run is queued in the past. Errors are only recorded.
@@ -784,7 +784,7 @@ public class ESQryRepo : cBORepo
                 }
                 else
                 {
-                    qryFld.OpCondSpecLinkRt = qryFld.FldLinks.ckw(st, qryFld, ref ruleRela);
+                    qryFld.OpCondSpecLinkRt = qryFld.FldLinks.GetLinkRtSpec(st, qryFld, ref ruleRela);
                     // Each linked field's references are registered under its FldId. A failure
                     // returns before the query rows are written.
                     if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink,
@@ -815,7 +815,7 @@ public class ESQryRepo : cBORepo
                     }
                     else
                     {
-                        qryFld.OpCondSpecLinkRt = qryFld.FldLinks.ckw(st, qryFld, ref ruleRela);
+                        qryFld.OpCondSpecLinkRt = qryFld.FldLinks.GetLinkRtSpec(st, qryFld, ref ruleRela);
                         if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInOpCondRtLink,
                             qryFld.FldId.ToString(),
                             ruleRela.RelaRtts,
@@ -1006,7 +1006,7 @@ public class ESQryRepo : cBORepo
     {
         ClearValues();
         MainTable.SetFldValue("ObjName", x.Name, x.Name_0, 0);
-        MainTable.SetFldValue("ObjNo", x.No, x.ut, 0);
+        MainTable.SetFldValue("ObjNo", x.No, x.checkoutRowNoSn, 0);
         // Checks name and number against other objects of type 2, the type that GetAll and GetAcl
         // use for queries.
         MainTable.SetFldValue("ObjType", 2, 2, 0);
@@ -1678,7 +1678,7 @@ public class ESQryRepo : cBORepo
                 
             }
             s = " or ";
-            tmpClause = SqlHelper.gra(c1, ref paras, s, now, st.dbmsType);
+            tmpClause = SqlHelper.Cond2WhereExpr(c1, ref paras, s, now, st.dbmsType);
             condClause += c1.LeftBracket;
             condClause += tmpClause;
             condClause += c1.RightBracket;
@@ -2669,7 +2669,7 @@ public class ESQryRepo : cBORepo
                 }
                 // The links collected above sit in qryFldLinksNew, the same object as
                 // qryFld.FldLinks.
-                qryFldLinkSpec= qryFldLinksNew.ckw(m_oConnState,  qryFld, ref rr,fromQryName,toQryName);
+                qryFldLinkSpec= qryFldLinksNew.GetLinkRtSpec(m_oConnState,  qryFld, ref rr,fromQryName,toQryName);
                
                 if (!r.SetDataRef(Enum_DataRef_RefType.eRefInOpCond,
                 fldId.ToString(),

@@ -92,7 +92,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
     #endregion
 
     /// <summary>
-    /// Looks for an Ldap task first, then an LdifUpdate task. If neither exists, it returns a new
+    /// Looks for an Ldap task first, then an LdapNotUpdateDept task. If neither exists, it returns a new
     /// unsaved item, so null only signals a failed query.
     /// </summary>
     public ESSyncLdap GetOne()
@@ -109,7 +109,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
         {
             this.ClearValuesAndFilter();
 
-            this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdifUpdate);
+            this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdapNotUpdateDept);
             if (!this.GetOne(false))
             {
                 return null;
@@ -138,7 +138,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
 
         this.ClearValuesAndFilter();
 
-        this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdifUpdate);
+        this.MainTable.SetFilter("TaskType", (int)CESEnum_AutoTaskType.LdapNotUpdateDept);
         if (!this.GetList(true))
         {
             return null;
@@ -166,7 +166,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
 
             // The schedules and the task row are removed in one transaction.
             this.BeginTrans(ref beginTrans);
-            DeleteSchedulesOfTask(taskId);
+            _RemoveQueue(taskId);
             this.MainTable.SetFilter("TaskId", taskId);
             if (!this.Delete(true, true, true))
             {
@@ -217,7 +217,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
             }
 
             // The schedule is written in the same transaction as the task row.
-            Save2TaskSchedule(x);
+            _InitQueue(x);
 
             return base.CommitTrans(ref beginTrans);
 
@@ -240,7 +240,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
     {
         try
         {
-            DeleteSchedulesOfTask(x.Id);
+            _RemoveQueue(x.Id);
             DateTime lastTime = GetLastPTime(x.Id);
             DateTime theTime = x.Schedule.GetNextTime(lastTime);
             // If the next time computed from the last run is already past, the next time after now
@@ -424,7 +424,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
                     u1.LdDn = sDN;
                     u1.Name = GetNewUserName(dispName, sLogin.ToLower(), users);
                     u1.Login = sLogin;
-                    // The department is set only for the Ldap task type. LdifUpdate keeps the
+                    // The department is set only for the Ldap task type. LdapNotUpdateDept keeps the
                     // local department.
                     if (esLdapSync.TaskType == CESEnum_AutoTaskType.Ldap)
                     {

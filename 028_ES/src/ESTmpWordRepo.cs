@@ -152,7 +152,7 @@ public class ESTmpWordRepo : cBORepo
             if (x.ObjId == t.GetFldValue<int>("ObjId", r))
             {
                 x.RtNo = t.GetFldValue<string>("RtNo", r);
-                x.No_0 = x.RtNo;
+                x.checkoutRowNoSn = x.RtNo;
                 x.RtName = t.GetFldValue<string>("RtName", r);
                 x.Name_0 = x.RtName;
                 x.RtId = t.GetFldValue<string>("RtId", r);
@@ -265,7 +265,7 @@ public class ESTmpWordRepo : cBORepo
         BOTable t = SubTable("ES_TmpWord");
         t.SetFldValue("RtId", x.RtId, x.RtId_0, r);
         t.SetFldValue("ObjId", x.ObjId, r);
-        t.SetFldValue("RtNo", x.No, x.No_0, r);
+        t.SetFldValue("RtNo", x.No, x.checkoutRowNoSn, r);
         t.SetFldValue("RtName", x.Name, x.Name_0, r);
         t.SetFldValue("ClassId", x.ClassId, r);
         // A template already in the database has its version raised by the database itself:
@@ -459,18 +459,18 @@ public class ESTmpWordRepo : cBORepo
             {
                 case CESEnum_StdType.stdDropdown:
                     if (stdDropdowns.ContainsId(param.StdId))
-                        param.saveTypeInfo = stdDropdowns.ItemById(param.StdId).Copy();
+                        param.fromXml = stdDropdowns.ItemById(param.StdId).ToExportDesc();
                     break;
                 case CESEnum_StdType.stdList:
                     if (stdLists.ContainsId(param.StdId))
                     {
-                        param.saveTypeInfo = stdLists.ItemById(param.StdId).Copy(stdTrees);
+                        param.fromXml = stdLists.ItemById(param.StdId).ToExportDesc(stdTrees);
                         param.ListFillDesc = getListFillDesc(param.ListFill, stdLists.ItemById(param.StdId), x.Params);
                     }
                     break;
                 case CESEnum_StdType.stdTree:
                     if (stdTrees.ContainsId(param.StdId))
-                        param.saveTypeInfo = stdTrees.ItemById(param.StdId).Copy();
+                        param.fromXml = stdTrees.ItemById(param.StdId).ToExportDesc();
                     break;
                 default: break;
             }
@@ -752,7 +752,7 @@ public class ESTmpWordRepo : cBORepo
         {
             ESTmpClassRepo crepo = new ESTmpClassRepo();
             crepo.Connect(this.m_oConnState);
-            classId = crepo.getClassIdByFullName(x.ClassFullName);
+            classId = crepo.GetClassIdByFullName(x.ClassFullName);
             x.ClassId = classId;
         }
 
@@ -777,7 +777,7 @@ public class ESTmpWordRepo : cBORepo
 
             bool r = CommitTrans(ref b);
             if (r)
-                x.setSaveType();
+                x.__n280381b4c8703632d91e387f();
             return r;
         }
         catch (System.Exception ex)
@@ -824,7 +824,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdDropdownRepo repo = new ESStdDropdownRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.importFromXml((XmlElement)n, stdname);
+                        stdid = repo.ImportFromXml((XmlElement)n, stdname);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                     }
@@ -833,7 +833,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdListRepo repo = new ESStdListRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.importFromXml((XmlElement)n, stdname, ref stdl);
+                        stdid = repo.f_impStdListFromXml((XmlElement)n, stdname, ref stdl);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                         string listFillDesc = param.ListFillDesc;
@@ -872,7 +872,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdTreeRepo repo = new ESStdTreeRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.importFromXml((XmlElement)n, stdname);
+                        stdid = repo.doz((XmlElement)n, stdname);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                     }
@@ -944,7 +944,7 @@ public class ESTmpWordRepo : cBORepo
                 // returns true.
                 if (ts.Count > 0)
                 {
-                    x.NamingRule.getNamingRuleSpec(ts);
+                    x.NamingRule.Desc2Spec(ts);
 
                     BeginTrans(ref b);
 
@@ -1003,7 +1003,7 @@ public class ESTmpWordRepo : cBORepo
                 r = CommitTrans(ref b);
 
             if (r)
-                x.setSaveType();
+                x.__n280381b4c8703632d91e387f();
             return r;
         }
         catch (System.Exception ex)
@@ -1131,7 +1131,7 @@ public class ESTmpWordRepo : cBORepo
             rrepo.JoinTrans(this.m_oDba);
             // References held by rule bases, locks, custom queries and table access are removed
             // first, inside the same transaction. A failure throws and nothing is committed.
-            if (!rrepo.DeleteRefsInRuleBaseRTs_CommonFieldDef(x.RtId))
+            if (!rrepo.DelByRt(x.RtId))
                 ThrowError(rrepo.ErrInfo);
 
             dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, x.RtId);
@@ -1140,7 +1140,7 @@ public class ESTmpWordRepo : cBORepo
 
             ESRtTableRepo trepo = new ESRtTableRepo();
             trepo.JoinTrans(this.m_oDba);
-            if (!trepo.deleteTmpAc(x.RtId))
+            if (!trepo.DeleteAll_(x.RtId))
                 ThrowError(trepo.ErrInfo);
 
             ClearFilter();
@@ -1328,6 +1328,14 @@ public class ESTmpWordRepo : cBORepo
         {
             EndTrans(b);
         }
+    }
+
+    /// <summary>Copies the word template rtId's tables into the local database unless they stand there already.</summary>
+    internal void CreateTmpData(LocalDB local, string rtId)
+    {
+        bool loaded = false;
+        if (!local.dhh(rtId, ref loaded))
+            ThrowError(local.ErrInfo);
     }
 
     /// <summary>
@@ -1568,7 +1576,7 @@ public class ESTmpWordRepo : cBORepo
         BOTable rt = SubTable("ES_TmpAdd");
         rt.ClearValuesAndFilter();
         rt.SetFilter("RtId", rtId);
-        rt.BlobWorkDir = kkWkDir;
+        rt.SourceFilePath = kkWkDir;
         if (!rt.GetOne("TmpFile"))
             ThrowError(rt.ErrInfo);
 

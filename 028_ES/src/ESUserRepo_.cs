@@ -152,7 +152,7 @@ public partial class ESUserRepo : BOSet
     #region 类初始化、及修改原始数据对象结构
     protected override void SetBO_()
     {
-        format_(m_oCurUser, false, false, 0, false, false);
+        setWithBO(m_oCurUser, false, false, 0, false, false);
     }
     public ESUserRepo()
     {
@@ -245,7 +245,7 @@ public partial class ESUserRepo : BOSet
         {
             BeginTrans(ref bt);
             // 检查用户密码强度
-            if (x.PswdModified && !Dully(x.Pswd, x.Id) )
+            if (x.pwdOnlyInMemory && !Dully(x._pwdString, x.Id) )
             {
                 return false;
             }
@@ -291,7 +291,7 @@ public partial class ESUserRepo : BOSet
             // Clears rows left by any earlier load or save so they are not written with this user.
             ClearValues();
             //　设置主要信息
-            format_(x, withRegInfo, withMgr, 0, isNew, false);
+            setWithBO(x, withRegInfo, withMgr, 0, isNew, false);
 
             //正式保存数据库 ---------------------------------------------
             bool s = false;
@@ -299,7 +299,7 @@ public partial class ESUserRepo : BOSet
             {
                 // Extra properties are written before the main row; their failure ends the save
                 // inside the open transaction.
-                s = InitAddProp(x.AddProp, x.Id, addPropSettings, isNew, dba);
+                s = SetAddProp(x.AddProp, x.Id, addPropSettings, isNew, dba);
                 if (!s)
                 {
                     return false;
@@ -359,7 +359,7 @@ public partial class ESUserRepo : BOSet
                 if (m_oDba.db == "ESSystem")
                 {
                     ESSysLogRepo log1 = new ESSysLogRepo();
-                    log1.Connect(m_stConn);
+                    log1.Connect(m_oConnState);
                     log1.Add(new ESLogItem(GetErrMsg(1105), GetErrMsg(1138, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, ""));
 
                 }
@@ -554,7 +554,7 @@ public partial class ESUserRepo : BOSet
             BOTable b1 = SubTable("ES_UserPwdHis");
             if (link)//已与横向角色集团连接过
             {
-                b1.Connect(m_stConn, "ESSystem");
+                b1.Connect(m_oConnState, "ESSystem");
             }
             b1.ClearValuesAndFilter();
             b1.SetFilter("UserId", userId);
@@ -570,7 +570,7 @@ public partial class ESUserRepo : BOSet
                 {
                     oldpwdType = (CESEnum_PwdType)i1.get_fieldsInt("PwdType");
                     oldpwdStr = i1.get_fieldsText("Pwd", "");
-                    isSame = ESUser1.IsSamePwd(pwdNew, oldpwdStr, oldpwdType);
+                    isSame = ESUser1.CheckPwd(pwdNew, oldpwdStr, oldpwdType);
                     if (isSame)
                     {
                         // Reusing a recent password is rejected with message 1127.
@@ -758,7 +758,7 @@ public partial class ESUserRepo : BOSet
             BeginTrans(ref bt);
             // Only point-user authorization scopes hold user ids as comma lists, and each deleted
             // id is removed from them.
-            sql = String.Format("select tId,UserIds from ES_WftAuthScope Where ScopeType = {0}", ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString());
+            sql = String.Format("select tId,UserIds from ES_WftAuthScope Where ScopeType = {0}", ((int)CESEnum_wfScopeType.User).ToString());
             IESRecordset rs = m_oDba.ExecQuery(sql);
             string[] aryDelId;
             string strNew = "";
@@ -791,14 +791,14 @@ public partial class ESUserRepo : BOSet
                         // no users.
                         if (String.IsNullOrEmpty(strNew))
                         {
-                            strSql = String.Format("delete ES_WftAuthScope where tId ={0} and ScopeType = '{1}' ", oldTid, ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString());
-                            DBHelper.InsertData2_d_(m_oDba, "", "", "ES_WftAuthScope", "ES_WftAuthScope", String.Format("tId ={0} and ScopeType = {1}", oldTid, ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString()));
+                            strSql = String.Format("delete ES_WftAuthScope where tId ={0} and ScopeType = '{1}' ", oldTid, ((int)CESEnum_wfScopeType.User).ToString());
+                            DBHelper.InsertData2_d_(m_oDba, m_oConnState, "", "ES_WftAuthScope", "ES_WftAuthScope", String.Format("tId ={0} and ScopeType = {1}", oldTid, ((int)CESEnum_wfScopeType.User).ToString()), null);
                         }
                         else
                         {
                             // Single quotes are doubled so the list cannot end the SQL string
                             // literal.
-                            strSql = String.Format("update ES_WftAuthScope set UserIds = '{0}', UpdTime=getdate() where tId = {1} and ScopeType = {2}", strNew.Replace("'", "''"), oldTid, ((int)CESEnum_AuthScopeTypes.esWaPointUsers).ToString());
+                            strSql = String.Format("update ES_WftAuthScope set UserIds = '{0}', UpdTime=getdate() where tId = {1} and ScopeType = {2}", strNew.Replace("'", "''"), oldTid, ((int)CESEnum_wfScopeType.User).ToString());
                             // MySQL has no getdate(), so the timestamp function is switched to
                             // now().
                             if (m_oDba.DBMSType == DBMSTypes.mySQLDB || m_oDba.DBMSType == DBMSTypes.mySql8DB)
@@ -919,7 +919,7 @@ public partial class ESUserRepo : BOSet
                 return null;
             }
             ESUser x = new ESUser();
-            x = oIni_(0, withSysRole, false, withChargeDept, withOption);
+            x = getBoClone(0, withSysRole, false, withChargeDept, withOption);
             if (withUiCustom)
             {
                 RefreshUiCustom(ref x);
@@ -1041,7 +1041,7 @@ public partial class ESUserRepo : BOSet
         bool x = GetOne(false, "", "", true, false);
         if (x)
         {
-            return oIni_(0, false, false, false, false);
+            return getBoClone(0, false, false, false, false);
         }
          return null;
 
@@ -1069,9 +1069,58 @@ public partial class ESUserRepo : BOSet
             throw new ESProgException(x.ErrDescription);
         }
         string r = "";
-        RecentNewCaseJson(ref r, 0);
+        getRecentFillTmps(ref r, 0);
         return r;
 
+    }
+    #endregion
+
+    #region Public--GetAll / UpdateUserState
+    /// <summary>Every user of the database, keyed by lower-case login (by name when byName); null on an error.</summary>
+    public ESUsers GetAll(bool byName = false)
+    {
+        ClearValuesAndFilter();
+        if (!GetList(true, false, "", true))
+        {
+            return null;
+        }
+        ESUsers users = new ESUsers();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            ESUser u = getBoClone(i);
+            users.Add(byName ? u.Name : u.Login.ToLower(), u, u.Id);
+        }
+        return users;
+    }
+
+    /// <summary>The ids, in this database, of the users linked to the global users in the comma list linkIds.</summary>
+    public string GetUserIdsInApp(string linkIds)
+    {
+        if (string.IsNullOrEmpty(linkIds))
+        {
+            return "";
+        }
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("LinkId", linkIds);
+        if (!MainTable.GetList(false, "UserId"))
+        {
+            ThrowError(MainTable.ErrInfo);
+        }
+        return MainTable.LinkFldValue("UserId", "");
+    }
+
+    /// <summary>Sets AccState of the users in the comma list userIds.</summary>
+    public bool UpdateUserState(string userIds, CESEnum_UserState state)
+    {
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("UserId", userIds);
+        MainTable.SetFldValue("AccState", (int)state);
+        if (!MainTable.UpdateByFilter("AccState"))
+        {
+            SetErr(MainTable.ErrInfo);
+            return false;
+        }
+        return true;
     }
     #endregion
 

@@ -66,7 +66,7 @@ public class StdBase : BOItem
     /// <param name="grpOp"></param>
     /// <param name="sysDate"></param>
     /// <returns></returns>
-    internal string p7202_FilterChildNode(XmlElement selectedNode, ref cESParams cfgParam, string grpOp, DateTime sysDate, DBMSTypes dbType)
+    internal string GetXmlCondSql(XmlElement selectedNode, ref cESParams cfgParam, string grpOp, DateTime sysDate, DBMSTypes dbType)
     {
         string strTableName = "";
         string strFldName = "";
@@ -567,7 +567,7 @@ public class ESStd2dBarCode : StdBase
     private const string ExportImgDir = "img";
     private const string ExportStdDir = "std";
 
-    internal int Reserved;
+    internal int PartIdSeed;
 
     /// <summary>
     /// The setter discards the assigned value, so this type always reports std2dBarcode.
@@ -732,6 +732,15 @@ public class ESStd2dBarCode : StdBase
     }
 
     /// <summary>
+    /// A negative ClassId (no class chosen) is saved as 0, the root that ESStdClassRepo.GetIdByFullName
+    /// gives for an empty class path.
+    /// </summary>
+    internal void CheckClassIdValid()
+    {
+        if (ClassId < 0) ClassId = 0;
+    }
+
+    /// <summary>
     /// 设置第i个包段
     /// </summary>
     /// <param name="part"></param>
@@ -775,7 +784,7 @@ public class ESStd2dBarCode : StdBase
     /// Returns the standard as an XML string with a "std" root element and, when a logo file
     /// exists, copies the logo under byExportPath.
     /// </summary>
-    internal string p2D6D_Export(string byExportPath)
+    internal string ToExportDesc(string byExportPath)
     {
         XmlDocument doc = new XmlDocument();
         XmlElement xElemCfg;

@@ -327,7 +327,7 @@ public class cACMgr: BaseDBOperator
         catch (Exception e) {
             // This path throws instead of returning false, so callers must catch; the message uses
             // the public method's name.
-            ThrowError("Error in cACMgr.OpenAuthForRcIdByUser: " + e.Message, CESEnum_ErrType.Customed, "");
+            ThrowError("Error in cACMgr.OpenAuthForRcIdByUser: " + e.Message);
             return false;
         }
     }
@@ -568,7 +568,7 @@ public class cACMgr: BaseDBOperator
         }
         ESUserRepo userRepo = new ESUserRepo();
         userRepo.Connect(this.m_oDba);
-        ESUsers users = userRepo.efd(fromUserId.ToString() + "," + toUserId.ToString());
+        ESUsers users = userRepo.GetUserInfos(fromUserId.ToString() + "," + toUserId.ToString());
         if (users == null) {
             SetErr(userRepo.ErrInfo);
             return false;

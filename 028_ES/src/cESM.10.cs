@@ -18,12 +18,12 @@ public partial class cESM : BaseDBOperator {
 		dbTmp1.Connect(m_oConnState, "", "");
 		dbTmp1.PrepareLocalTemplate(yn, sUnionId_);
 		ada();
-		abt();
+		EnsureRuleAgent();
 		yn.dgs();
 		ym.afi = sUnionId_;
-		abf();
+		SaveLockAndHiddenInf();
 		//取得联增数据所属的模板
-		yq = abx(sUnionId_);
+		yq = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
 		List<cy> tRts = abm(sUnionId_, ym.afj, false);
@@ -58,7 +58,7 @@ public partial class cESM : BaseDBOperator {
 		}
 
 		//清除引用单元格中的规则
-		ade(yr);
+		PackDeletedRules(yr);
 
 		BOTable btbs = null;
 		// After merging, the stored rows of the union's own templates are deleted.
@@ -161,13 +161,13 @@ public partial class cESM : BaseDBOperator {
 			// The picture/link cleanup is queued inside the transaction, and cbp/cai run only
 			// after a successful commit; caj in finally runs on every path.
 			zj.cak();
-			zj.caf(rcIds, false, "", CESEnum_PicOrLink.none);
+			zj.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
 
 			bool committrans = CommitTrans(ref result);
 			//提交事务成功
 			if (committrans) {
-				zj.cbp();
-				zj.cai();
+				zj.ApplyDelete();
+				zj.EndBatch();
 			}
 			return committrans;
 		} catch (Exception e) {
@@ -176,7 +176,7 @@ public partial class cESM : BaseDBOperator {
 			return false;
 		} finally {
 			this.EndTrans(result);
-			zj.caj();
+			zj.ClearBatch();
 		}
 	}
 
@@ -207,7 +207,7 @@ public partial class cESM : BaseDBOperator {
 	public bool GetRcIdsExsitsLinkAndPicInNFS(string rtId, ref string rcIds) {
 		try {
 			this.ClearErr();
-			rcIds = this.zj.cbi(rtId);
+			rcIds = this.zj.cbh(rtId);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.GetRcIdsExsitsLinkAndPicInNFS: " + e.Message, CESEnum_ErrType.Customed, "");
 			return false;
@@ -224,7 +224,7 @@ public partial class cESM : BaseDBOperator {
 		try {
 			this.ClearErr();
 			ESDataRef oCz = new ESDataRef();
-			return oCz.cfa(m_oDba, objIds, bTab);
+			return oCz.getRefInfo_(m_oDba, objIds, bTab);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.getRefInfo: " + e.Message, CESEnum_ErrType.Customed, "");
 			return null;
@@ -241,9 +241,9 @@ public partial class cESM : BaseDBOperator {
 			this.ClearErr();
 			ESDataRef oCz = new ESDataRef();
 			if (getNoRef) {
-				return oCz.cfc(m_oDba);
+				return oCz.getRefInfo2_ViewNotRef(m_oDba);
 			}
-			return oCz.cfb(m_oDba);
+			return oCz.getRefInfo2_(m_oDba);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.getRefInfo2_: " + e.Message, CESEnum_ErrType.Customed, "");
 			return null;
@@ -308,7 +308,7 @@ public partial class cESM : BaseDBOperator {
 	}
 
 	/// <summary>
-	/// cak and cai bracket both passes, and cai runs even when a pass fails or throws.
+	/// cak and EndBatch bracket both passes, and EndBatch runs even when a pass fails or throws.
 	/// </summary>
 	public bool SavePicOrLinkToDB(string rtId, string rcId) {
 		this.zj.cak();
@@ -327,7 +327,7 @@ public partial class cESM : BaseDBOperator {
 			this.SetErr(e);
 			return false;
 		} finally {
-			this.zj.cai();
+			this.zj.EndBatch();
 		}
 		return true;
 	}
@@ -417,7 +417,7 @@ public partial class cESM : BaseDBOperator {
 				IEnumerable<KeyValuePair<string, string>> all = rtt.Union(ffp.GetLinksToLocal(pLink, savePath, null));
 				// Union of pictures and links; a key present in both with different paths makes
 				// ToDictionary throw.
-				rtt = Enumerable.ToDictionary<KeyValuePair<string, string>, string, string>(all, aff, afg);
+				rtt = Enumerable.ToDictionary<KeyValuePair<string, string>, string, string>(all, kv => kv.Key, kv => kv.Value);
 			}
 
 			if (rtt.Count > 0) {
@@ -520,7 +520,7 @@ public partial class cESM : BaseDBOperator {
 			Dictionary<string, BOTable> bo = new Dictionary<string, BOTable>();
 			foreach (ESRtTable rt in rtts) {
 				if (rt.Created) {
-					t = rt.crj(m_oDba.DBMSType, "", false);
+					t = rt.GetExcuBOTable(m_oDba.DBMSType, "", false);
 					t.JoinTrans(this);
 					bo.Add(rt.Name, t);
 				}

@@ -24,7 +24,7 @@ public partial class cESM : BaseDBOperator
         ClearErr();
         ESUserRepo repo = new ESUserRepo();
         repo.Connect(m_oDba);
-        ESUsers users = repo.efd(fromUserId + "," + toUserId);
+        ESUsers users = repo.GetUserInfos(fromUserId + "," + toUserId);
         // Both users must resolve, otherwise nothing is written and no error text is set.
         if (users.Count < 2)
         {
@@ -230,7 +230,7 @@ public partial class cESM : BaseDBOperator
         ClearErr();
         cACMgr oACMgr = new cACMgr();
         oACMgr.Connect(m_oConnState, "", "", "");
-        bool bRet = oACMgr.pw(fromUserId, toUserId, bCopy, selectIds);
+        bool bRet = oACMgr.HandOverDesign(fromUserId, toUserId, bCopy, selectIds);
         if (!bRet)
         {
             SetErr(oACMgr.ErrInfo);
@@ -531,7 +531,7 @@ public partial class cESM : BaseDBOperator
         }
         foreach (ESRtTable table in tables)
         {
-            repo.ctr(table, localDba);
+            repo.Create_BigTempTable_(table, localDba);
         }
     }
 
@@ -541,7 +541,7 @@ public partial class cESM : BaseDBOperator
     private void InsertSyncQueue(CESEnum_SyncQueueOp op, string db, string rtId, string rcId = "", string wiId = "", string backData = "", string nextWfts = "", bool undoNext = false, int wftId = 0, string ruleParam = "")
     {
         // Each return before the loop means no queue entry is written for this call.
-        if (!DBHelper.gng(dba))
+        if (!DBHelper.IsUseSync(dba))
         {
             return;
         }
@@ -570,7 +570,7 @@ public partial class cESM : BaseDBOperator
             return;
         }
         // A main server with no sub-servers has nobody to sync to.
-        if (setting.SyncRole == CESEnum_SyncRole.Main && setting.SubServers.Count == 0)
+        if (setting.SyncRole == CESEnum_SyncRole.Publisher && setting.SubServers.Count == 0)
         {
             return;
         }
@@ -585,13 +585,13 @@ public partial class cESM : BaseDBOperator
         // A main server writes one entry per sub-server. Any other role writes a single entry with
         // SubServerId 0.
         int serverCount = 1;
-        if (setting.SyncRole == CESEnum_SyncRole.Main)
+        if (setting.SyncRole == CESEnum_SyncRole.Publisher)
         {
             serverCount = setting.SubServers.Count;
         }
         for (int i = 0; i < serverCount; i++)
         {
-            if (setting.SyncRole == CESEnum_SyncRole.Main)
+            if (setting.SyncRole == CESEnum_SyncRole.Publisher)
             {
                 subServerId = setting.SubServers.Item(i).SubServerId;
             }
@@ -699,7 +699,7 @@ public partial class cESM : BaseDBOperator
     {
         // The steps run in this order and end with a commit of localDba. A failed commit is raised with
         // localDba's own description.
-        aba(rtId, 1, wftId, false);
+        InitLockAndHiddenInf(rtId, 1, wftId, false);
         yn.dgs();
 
         adk(id, rtId, rcId, wiId, false, false);

@@ -30,7 +30,7 @@ public partial class cESM : BaseDBOperator
         string rtIds = "";
         string users = "";   //待办用户
         // aew fills rtIds and users through ref. If either stays empty, no notification is queued.
-        aew(ref rtIds, ref users);
+        LoadFrameworkSetting(ref rtIds, ref users);
         if (string.IsNullOrEmpty(rtIds) || string.IsNullOrEmpty(users))
         {
             return;
@@ -93,7 +93,7 @@ public partial class cESM : BaseDBOperator
 
         string rtIds = "";
         string users = "";   //待办用户
-        aew(ref rtIds, ref users);
+        LoadFrameworkSetting(ref rtIds, ref users);
         if (string.IsNullOrEmpty(rtIds) || string.IsNullOrEmpty(users))
         {
             return;
@@ -163,14 +163,14 @@ public partial class cESM : BaseDBOperator
 
                 rep2.CreateTmpData(this.yn, rtId);
 
-                this.CaseCreate(rtId, ref rcId, ref this.yj, "",true);
+                this.StartPagingInfo(rtId, ref rcId, ref this.yj, "", true);
                 //为大事项赋值，避免因为附件数据文件需要大事项数据作为filter。造成赋值失败
                 var save1 = this.yq;
                 this.yq = rtts;
                 bool hasPicLink = false;
                 bool hasFile = false;
                 bool hasNote = false;
-                this.GetAutoStdId(ref hasPicLink, ref hasFile, ref hasNote, true);
+                this.adw(ref hasPicLink, ref hasFile, ref hasNote, true);
                 // Restored immediately, so only GetAutoStdId sees rtts through yq.
                 this.yq = save1;
                 BOTable picTable = this.yn.dhr("case_pic", true);
@@ -185,7 +185,7 @@ public partial class cESM : BaseDBOperator
                         // rn is the zero-based row index in rcTable; the stored rn value starts at
                         // 1.
                         int rn = 0;
-                        BOTable rcTable = rtt.CreateBOWithStruct();
+                        BOTable rcTable = rtt.GetBOTable();
                         rcTable.Connect(this.localDba);
                         foreach (DataRow dr in dt.Rows)
                         {
@@ -257,7 +257,7 @@ public partial class cESM : BaseDBOperator
                     else if(rtt.Style == CESEnum_TabStyle.simple)
                     {
                         //简单格式为空的时候，也插入空记录
-                        BOTable rcTable = rtt.CreateBOWithStruct();
+                        BOTable rcTable = rtt.GetBOTable();
                         rcTable.Connect(this.localDba);
                         rcTable.SetFldValue("kk", kk, 0);
                         rcTable.SetFldValue("rn", 1, 0);
@@ -285,7 +285,7 @@ public partial class cESM : BaseDBOperator
                         {
                             continue;
                         }
-                        this.DealStdId(rtt, kk, rcId, true, "", false, "", picRndName);
+                        this.ady(rtt, kk, rcId, true, "", false, "", picRndName);
                         
                     }
                 }
@@ -418,7 +418,7 @@ public partial class cESM : BaseDBOperator
             // Recordsets are read by position, so rtts must be in the same order GetRtData used
             // when it filled dba.
             var rs = dba.get_rsListItem(listIndex);
-            Dictionary<string, string> refName = this.GetRefRtName(rs, rtts, "", false, false, rtt.Name);
+            Dictionary<string, string> refName = this.GetPicsToLocal(rs, rtts, "", false, false, rtt.Name);
             while (!rs.eof)
             {
                 // Each recordset holds rows for every requested record, so rows belonging to other
@@ -514,7 +514,7 @@ public partial class cESM : BaseDBOperator
         {
             this.ClearErr();
             CESTypeConnState st = this.m_oConnState;
-            st.db = DBMSSchema.essystem;
+            st.db = "ESSystem";
             ESMailQ mail = new ESMailQ();
             mail.Connect(st);
 
@@ -822,7 +822,7 @@ public partial class cESM : BaseDBOperator
     }
     private bool IfHasData(ESRtTable rtt, string fld, string tableSuffix)
     {
-        BOTable t = rtt.CreateBOWithStruct(this.m_oDba.DBMSType, tableSuffix, true);
+        BOTable t = rtt.GetExcuBOTable(this.m_oDba.DBMSType, tableSuffix, true);
         t.JoinTrans(this);
         t.SetFilter(SqlHelper.SysFldName(CESEnum_SysFld.sysRtId),rtt.RtId);
         // Picture values are found by a leading "P".
@@ -860,7 +860,7 @@ public partial class cESM : BaseDBOperator
     }
     private bool ChangePic2Link1(ESRtTable rtt, string fld, Action<int> callback, string tableSuffix, Dictionary<string, string> verDict, Func<int, string,int> wrapper)
     {
-        BOTable t = rtt.CreateBOWithStruct(this.m_oDba.DBMSType, tableSuffix, true);
+        BOTable t = rtt.GetExcuBOTable(this.m_oDba.DBMSType, tableSuffix, true);
         t.JoinTrans(this);
         t.SetFilter(SqlHelper.SysFldName(CESEnum_SysFld.sysRtId), rtt.RtId);
         t.SetFilter(fld, "P%", "like");

@@ -114,14 +114,14 @@ public partial class cESM : BaseDBOperator {
                 }
                 if (item.clt == CESEnum_StdType.stdAutoId)
                 {
-                    ESRtTables ESRts = abx(rtId);
+                    ESRtTables ESRts = GetRtTables(rtId);
                     rt = ESRts.ItemById(item.clr);
                     fld = rt.Fields.ItemById(item.cls);
                     if (sysVal.Count == 0)
                     {
                         RulePubFunc.f_getUserInfo(ref sysVal, ref sysValByName, m_oDba, userId, true, m_oConnState.loginInfo.sesId);
                     }
-                    abs(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, true, userId, sysValByName);
+                    AssignAutoIds(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, true, userId, sysValByName);
                 }
                 else if (item.clt == CESEnum_StdType.stdSysvar)
                 {
@@ -153,7 +153,7 @@ public partial class cESM : BaseDBOperator {
         {
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(localDba);
-            return rtfRepo.cpc(rtId, rtfIds, extended);
+            return rtfRepo.GetAutoValueFlds(rtId, rtfIds, extended);
         }
         /// <summary>
         /// 干：取rtId中StdType=3的字段，保存到case_dd与case_dd_rf，再初始化各字典的值
@@ -538,7 +538,7 @@ public partial class cESM : BaseDBOperator {
                 string hiddenFldsByUserDefault = abq(userOption, tabs);
                 foreach (ESRtTable rt in tabs)
                 {
-                    rt.cqb = authData;//应该是权限数据
+                    rt.AuthData = authData;//应该是权限数据
                     rt.HiddenFlds = roleIds;
                     rt.HiddenFldsOnWorkbench = hiddenFldsByUserDefault;
                 }
@@ -571,10 +571,10 @@ public partial class cESM : BaseDBOperator {
                 string authData = "";
                 ESTmpWordRepo wordRepo = new ESTmpWordRepo();
                 wordRepo.Connect(m_oDba);
-                authData = wordRepo.dco(rtId, userId);
+                authData = wordRepo.getAuths(rtId, userId);
                 foreach (ESRtTable rt in tabs)
                 {
-                    rt.cqb = authData;
+                    rt.AuthData = authData;
                 }
                 return true;
             }
@@ -633,7 +633,7 @@ public partial class cESM : BaseDBOperator {
                 {
                     cWorkItemRepo WIRepo = new cWorkItemRepo();
                     WIRepo.Connect(m_oDba);
-                    WIRepo.hhs(wiId, sesId, ref checkBycurrentUser);
+                    WIRepo.getWiReadOnlyOrCheckedOut(wiId, sesId, ref checkBycurrentUser);
                 }
                 return true;
             }
@@ -652,7 +652,7 @@ public partial class cESM : BaseDBOperator {
             cWorkflowRepo wftrepo = new cWorkflowRepo();
             wftrepo.Connect(localDba);
 
-            return wftrepo.hga(wftId, ref rtfIds);
+            return wftrepo.GetActorFldIds(wftId, ref rtfIds);
         }
 
         /// <summary>
@@ -686,7 +686,7 @@ public partial class cESM : BaseDBOperator {
                 {//未指定字段时，按rtId、tId取需自增的字段，已取过则直接使用
                     if (ym.afi != rtId || ym.afo != tId)//没有获取过
                     {
-                        abg(rtId, tId);
+                        SetLockAndHiddenInf(rtId, tId);
                     }
                     tbname_fldname = ym.afk;
                 }
@@ -697,7 +697,7 @@ public partial class cESM : BaseDBOperator {
 
                 //格式：t:f1,f2;t2:f3,f4
                 if (string.IsNullOrEmpty(tbname_fldname)) { return true; }//没有需要自增的字段，直接返回
-                ESRtTables ESRts = abx(rtId);
+                ESRtTables ESRts = GetRtTables(rtId);
 
                 string[] arr1 = tbname_fldname.Split(';');
                 string tbName = "", flds = "";
@@ -719,7 +719,7 @@ public partial class cESM : BaseDBOperator {
                                 fld = rt.Fields.Item(arr2[k]);
                                 if (!fld.IsVirtual)
                                 {
-                                    abs(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, !bFilterIsned, userId, null);
+                                    AssignAutoIds(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, !bFilterIsned, userId, null);
 
                                     if (rt.Name == firstTbName)
                                         Pubfunc.f_appItemToList(string.Format("F{0}", fld.Id), ref fldsWithNewId, ",", false);

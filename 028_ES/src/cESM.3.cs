@@ -14,13 +14,13 @@ public partial class cESM : BaseDBOperator
     void acb(IESRecordset rs, cRuleBase rule, bool hasTrans, string destColLabel, string defaultPrefix, bool forceCopy = false)
     {
         string prefix = "";
-        if (string.IsNullOrEmpty(this.yu))
+        if (string.IsNullOrEmpty(this.tmpSession.Key))
         {
             prefix = defaultPrefix;
         }
         else
         {
-            prefix = this.yu;
+            prefix = this.tmpSession.Key;
         }
 
         // 先获取要填充的表
@@ -35,12 +35,12 @@ public partial class cESM : BaseDBOperator
             case Enum_RuleType.eRuleUpd:
                 cRuleUpdRepo cRuleUpdRepo = new cRuleUpdRepo();
                 cRuleUpdRepo.Connect(base.m_oDba);
-                manners = cRuleUpdRepo.azs(rule.RuleId);
+                manners = cRuleUpdRepo.getSetMannerById(rule.RuleId);
                 break;
             case Enum_RuleType.eRuleInsDetail:
                 cRuleInsDetailRepo cRuleInsDetailRepo = new cRuleInsDetailRepo();
                 cRuleInsDetailRepo.Connect(base.m_oDba);
-                manners = cRuleInsDetailRepo.asw(rule.RuleId);
+                manners = cRuleInsDetailRepo.GetManner_(rule.RuleId);
                 break;
             default:
                 break;
@@ -372,7 +372,7 @@ public partial class cESM : BaseDBOperator
         {
             ESRtFieldRepo eSRtFieldRepo = new ESRtFieldRepo();
             eSRtFieldRepo.Connect(this.localDba);
-            attRtFields = eSRtFieldRepo.coo(attRtfIds);
+            attRtFields = eSRtFieldRepo.GetFields(attRtfIds);
         }
         int rowCount = rs.rowCount;
         // One mail id is reserved per recordset row up front, and emIds[row] relies on row
@@ -464,7 +464,7 @@ public partial class cESM : BaseDBOperator
                     // An existing PDF is reused; otherwise a conversion is attempted. If
                     // conversion fails, the original file and name are attached instead.
                     pdfFile = attFile.Replace(fileExt, ".pdf");
-                    if (File.Exists(pdfFile) || PdfOperator.Excel2PDF(attFile, pdfFile))
+                    if (File.Exists(pdfFile) || SpireHelper.SpireHelper.Excel2PDF(attFile, pdfFile))
                     {
                         attTable.SetFldBlob("XLsFile", pdfFile, row);
                         attTable.SetFldValue("FileName", attName.Replace(fileExt, ".pdf"), row, false, null, Enum_FldValueState.normal, true);

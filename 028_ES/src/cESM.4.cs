@@ -45,7 +45,7 @@ public partial class cESM : BaseDBOperator
             fillManner = crwar.FillMannerReq;
             distinctFromSelf = crwar.IsDistinctFromSelf;
             esWa = crwar.WebApiDest;
-            expr = crwar.hkp;
+            expr = crwar.m_oRuleSpec;
         }
         else
         {
@@ -59,7 +59,7 @@ public partial class cESM : BaseDBOperator
         }
         ESWebApiRepo eswar = new ESWebApiRepo();
         eswar.Connect(this.st, "", "");
-        eswar.dfa(esWa, localDba);
+        eswar.gc_Rebuildata(esWa, localDba);
 
         //根据不同的查询填报方式，生成获取时需要的kk值
         Dictionary<string, cESM.bf> tbIds = new Dictionary<string, cESM.bf>();
@@ -73,11 +73,11 @@ public partial class cESM : BaseDBOperator
         {
             if (isReq)
             {
-                if (!eswar.dex("", esWa, localDba, ref reqContent, ref respContent, ref headers))
+                if (!eswar._Call("", esWa, localDba, ref reqContent, ref respContent, ref headers))
                 {
                     ThrowError(eswar.ErrInfo);
                 }
-                if (!eswar.dey(reqContent, respContent, headers, esWa, id_value))
+                if (!eswar._Call(reqContent, respContent, headers, esWa, id_value))
                 {
                     ThrowError(eswar.ErrInfo);
                 }
@@ -89,8 +89,8 @@ public partial class cESM : BaseDBOperator
         // last kk is kept for the body write-back below.
         foreach (cESM.bf ef in tbIds.Values)
         {
-            lastKk = ef.afz;
-            if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
+            lastKk = ef.grpKey;
+            if (!eswar._Call(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
             {
                 ThrowError(eswar.ErrInfo);
             }
@@ -101,16 +101,16 @@ public partial class cESM : BaseDBOperator
             {
                 if (acr(expr, distinctFromSelf, respContent, lastKk, fillManner, dataIn, webApiId))
                 {
-                    // Headers are cleared before the rebuild so the second dex call produces them
+                    // Headers are cleared before the rebuild so the second _Call produces them
                     // afresh instead of reusing the ones from the first call.
                     headers = null;
-                    if (!eswar.dex(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
+                    if (!eswar._Call(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
                     {
                         ThrowError(eswar.ErrInfo);
                     }
                 }
             }
-            if (!eswar.dey(reqContent, respContent, headers, esWa, id_value))
+            if (!eswar._Call(reqContent, respContent, headers, esWa, id_value))
             {
                 ThrowError(eswar.ErrInfo);
             }
@@ -137,7 +137,7 @@ public partial class cESM : BaseDBOperator
             string key;
             foreach (CESType_RuleFillApi_Req crf in fillManner)
             {
-                if (crf.TabType == CESEnum_ApiType.body)
+                if (crf.TabType == CESEnum_WebApiTabType.Simple)
                 {
                     key = "apiT" + crf.WebApiApiTIdDest;
                     if (crf.Expr.Contains(RulePubFunc.cst_SysVar_WebApiBody))
@@ -266,7 +266,7 @@ public partial class cESM : BaseDBOperator
         foreach (CESType_RuleFillApi_Req crf in fillManner)
         {
             rtf = "F" + crf.WebApiApiFIdDest;
-            if (crf.TabType == CESEnum_ApiType.body)
+            if (crf.TabType == CESEnum_WebApiTabType.Simple)
             {
                 // ifnull on both sides makes NULL and empty compare equal, so rows that differ
                 // only by NULL and '' fall into one group.
@@ -284,7 +284,7 @@ public partial class cESM : BaseDBOperator
             }
             else
             {
-                if (crf.TabType == CESEnum_ApiType.body)
+                if (crf.TabType == CESEnum_WebApiTabType.Simple)
                 {
                     // rn marks body rows as 1 and other rows as 0; the "1 as"/"0 as" text is
                     // stripped later to build the insert column list.
@@ -341,7 +341,7 @@ public partial class cESM : BaseDBOperator
                     if (!tbIds.ContainsKey(sql_update))
                     {
                         rtId = new cESM.bf();
-                        rtId.afz = sql_update;
+                        rtId.grpKey = sql_update;
                         tbIds.Add(sql_update, rtId);
                     }
                 }
@@ -354,7 +354,7 @@ public partial class cESM : BaseDBOperator
                     sql_update = Pubfunc.GetRndName() + keyId.ToString();
                     keys.Add(kk, sql_update);
                     rtId = new cESM.bf();
-                    rtId.afz = sql_update;
+                    rtId.grpKey = sql_update;
                     tbIds.Add(sql_update, rtId);
                 }
                 // The raw kk is overwritten with the generated name so the insert below carries
@@ -370,7 +370,7 @@ public partial class cESM : BaseDBOperator
                 rtfs = rtfs.Replace("1 as", "");
                 rtfs = rtfs.Replace("0 as", "");
                 sql = "insert into apiT" + webApiTxid.ToString() + "(" + rtfs + ")";
-                if (esWa.RequestTabs != null && esWa.RequestTabs.ContainsId(webApiTxid) && esWa.RequestTabs.ItemById(webApiTxid).TabType != CESEnum_ApiType.body)
+                if (esWa.RequestTabs != null && esWa.RequestTabs.ContainsId(webApiTxid) && esWa.RequestTabs.ItemById(webApiTxid).TabType != CESEnum_WebApiTabType.Simple)
                 {
                     // Non-body tables keep duplicates unless distinct is set; body tables are
                     // always deduplicated, since each group needs one body row.
@@ -459,7 +459,7 @@ public partial class cESM : BaseDBOperator
             else
             {
                 Dictionary<string, String> maps = new Dictionary<string, string>();
-                zj.cao(eType, cjId, display, fileName, "*", abx(display), ref maps, true, false, false);
+                zj.CaseSave(eType, cjId, display, fileName, "*", GetRtTables(display), ref maps, true, false, false);
             }
             sql = "delete from {0} where kk='{1}'";
             sql = string.Format(sql, tableName, cjId);
@@ -650,7 +650,7 @@ public partial class cESM : BaseDBOperator
                     if (!tbIds.ContainsKey(sql_update))
                     {
                         rtId = new cESM.bf();
-                        rtId.afz = sql_update;
+                        rtId.grpKey = sql_update;
                         if (mi.FillerType == 1 && mi.FillerRtfId != 0)
                         {
                             // Here tbIds has no entry for sql_update yet, so this indexer lookup
@@ -671,7 +671,7 @@ public partial class cESM : BaseDBOperator
                     sql_update = Pubfunc.GetRndName() + keyId.ToString();
                     keys.Add(kk, sql_update);
                     rtId = new cESM.bf();
-                    rtId.afz = sql_update;
+                    rtId.grpKey = sql_update;
                     if (mi.FillerType == 1 && mi.FillerRtfId != 0)
                     {
                         rtId.agd = rs2.get_fieldsInt(3);
@@ -719,7 +719,7 @@ public partial class cESM : BaseDBOperator
         string rcIds_parallel_all = rcIds;
         cWorkItemRepo rp = new cWorkItemRepo();
         rp.JoinTrans(this);//共通事务纳入
-        rp.hhz(rcIds, ref rcIds_parallel_all);
+        rp.getLinkedRcIds(rcIds, ref rcIds_parallel_all);
         #region - 批处理 -
         //是否启用事务
         bool bTheTransIsOk = false;
@@ -738,13 +738,13 @@ public partial class cESM : BaseDBOperator
             {
                 // The sync queue gets only the ids passed in, not the parallel branches added by
                 // hhz.
-                this.aeu(CESEnum_SyncQueueOp.StopProc, this.st.db, "", rcId_t, "");
+                this.InsertSyncQueue(CESEnum_SyncQueueOp.StopProc, this.st.db, "", rcId_t, "");
             }
             string logString1 = "";
             string logString2 = "";
             logString1 = base.GetErrMsg(35549, new string[0]);
             logString2 = logString1 + ":" + tasksString;
-            base.DBHelper.LogAction(this.m_oDba, this.m_oConnState, logString1, logString2);
+            DBHelper.LogAction(this.m_oDba, this.m_oConnState, logString1, logString2);
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)
             {
@@ -776,9 +776,9 @@ public partial class cESM : BaseDBOperator
         string rcIds_parallel_all = rcId;
         cWorkItemRepo cwir = new cWorkItemRepo();
         cwir.JoinTrans(this);
-        cwir.hhz(rcId, ref rcIds_parallel_all);
+        cwir.getLinkedRcIds(rcId, ref rcIds_parallel_all);
         //连续进行变迁曲线的处理
-        cwir.hia(rcIds_parallel_all, ref rcIds_parallel_all);
+        cwir.getParallelRcIds(rcIds_parallel_all, ref rcIds_parallel_all);
 
         if (!inTrans)
         {
@@ -803,7 +803,7 @@ public partial class cESM : BaseDBOperator
             {
                 this.acy(ids[i], ref delWiIds, ref saveResult);
             }
-            this.adi(delWiIds, m_oDba);
+            this.delSmQSend(delWiIds, m_oDba);
 
             cRepCaseRepo cbir = new cRepCaseRepo();
             cbir.JoinTrans(this);
@@ -822,14 +822,14 @@ public partial class cESM : BaseDBOperator
             {
                 return true;
             }
-            this.aeu(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
-            this.ade(this.yr);
-            this.zj.caf(rcIds_parallel_all, false, "");
+            this.InsertSyncQueue(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
+            this.PackDeletedRules(this.yr);
+            this.zj.AddDelCases(rcIds_parallel_all, false, "");
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)
             {
-                this.zj.cbp();
-                this.zj.cai();
+                this.zj.ApplyDelete();
+                this.zj.EndBatch();
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
                 if (this.adt())
                 {
@@ -861,12 +861,12 @@ public partial class cESM : BaseDBOperator
         cWorkItemRepo cwr = new cWorkItemRepo();
         cwr.JoinTrans(this);
         cWorkItems wis = new cWorkItems();
-        cwr.hhy(Id, ref rcId, ref wis);
+        cwr.getRcWorkItems(Id, ref rcId, ref wis);
         if (wis.Count == 0)
         {
             return;
         }
-        abx(rcId);
+        GetRtTables(rcId);
         cWorkItem wi_single = null;
         if (wis.Count == 1)
         {
@@ -897,7 +897,7 @@ public partial class cESM : BaseDBOperator
                 {
                     if (wi.State == CESEnum_wiState.wiState_Com)
                     {
-                        adg(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
+                        reverseCommit(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
                     }
                     else if (wi.State == CESEnum_wiState.wiState_Open)
                     {
@@ -916,7 +916,7 @@ public partial class cESM : BaseDBOperator
                 }
                 else if (wi.State == CESEnum_wiState.wiState_Com)
                 {
-                    adg(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
+                    reverseCommit(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
                     if (wi.First != 0)
                     {
                         aea(wi, ref delWiIds);
@@ -942,7 +942,7 @@ public partial class cESM : BaseDBOperator
         yl.Clear();
         ys.Clear();
         yt.gyl();
-        adc();
+        ResetMsgOp();
         zi.afs();
         yt.gxp.Clear();
     }

@@ -31,13 +31,13 @@ using CLDBCommon;
             if (string.IsNullOrEmpty(rcIds)) return true;
             if (!inTrans)
             {
-                AddCheckStyle();
-                SetNewFilter();
-                CheckTrailDir();
+                adb();
+                ada();
+                acz();
             }
-            ESRtTables rts = getRtClass(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTableRepo esrep = new ESRtTableRepo();
-            cRules cls = getRuleClass(rtId, 2.ToString(), 0);
+            cRules cls = GetCachedRules(rtId, 2.ToString(), 0);
 
             ESStdAutoIdRepo rcIdRep = new ESStdAutoIdRepo();
             rcIdRep.Connect(m_oConnState, "", "");
@@ -119,7 +119,7 @@ using CLDBCommon;
                     string trace6 = "";
                     Enum_DataIn trace7 = Enum_DataIn.eDataInServerDB;
                     // The last argument is false only for the first id in the list.
-                    getDelQry(ref gg, cls, rtId, gj, ref ft, trace6, this.yj.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
+                    ExecRules(ref gg, cls, rtId, gj, ref ft, trace6, this.yj.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
                     // ReSaveRcIds from each record are merged into the caller's result across the
                     // whole batch.
                     Pubfunc.f_appItemToList(gg.ReSaveRcIds, ref result.ReSaveRcIds, ",", false);
@@ -132,7 +132,7 @@ using CLDBCommon;
                     {
                         if (rt.Created)
                         {
-                            esrep.DeleteCaseRows(rt, m_oDba, gj, false);
+                            esrep.CleanCaseData(rt, m_oDba, gj, false);
                         }
                     }
 
@@ -148,7 +148,7 @@ using CLDBCommon;
                         DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134) + string.Format("({0})", ResourceExternal.ErrMsg(53142, ruleName)), ResourceExternal.Name(53134) + ": " + ga, rtId, gj, "", CESEnum_LogType.UserOperation);
 
 
-                    this.AddSync(CESEnum_SyncQueueOp.Del, st.db, rtId, gj, "", "", "", false, 0, "");
+                    this.InsertSyncQueue(CESEnum_SyncQueueOp.Del, st.db, rtId, gj, "", "", "", false, 0, "");
                 }
                 // Rule packaging and the zj batch are skipped when inTrans is set.
                 if (!inTrans)
@@ -198,9 +198,9 @@ using CLDBCommon;
             if (string.IsNullOrEmpty(rcIds)) return true;
             if (!inTrans)
             {
-                CheckTrailDir();
+                acz();
             }
-            ESRtTables rts = getRtClass2(rtId);
+            ESRtTables rts = GetWordRtTables(rtId);
             ESRtTableRepo esrep = new ESRtTableRepo();
 
             string ft = "";
@@ -240,7 +240,7 @@ using CLDBCommon;
                     {
                         if (rt.Created)
                         {
-                            esrep.DeleteCaseRows(rt, m_oDba, gj, false);
+                            esrep.CleanCaseData(rt, m_oDba, gj, false);
                         }
                     }
                     DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + ga, rtId, gj, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）
@@ -324,20 +324,20 @@ using CLDBCommon;
                 if (j.RuleType == Enum_RuleType.eRuleUpd || j.RuleType == Enum_RuleType.eRuleInsDetail)
                 {
                     Pubfunc.f_appItemToList(j.RuleId, ref c, ",", false);
-                    if (j.HasTmpAction)
+                    if (!string.IsNullOrEmpty(j.RtIdDestInLockDelete + j.RtIdDestInLock + j.RtIdDestInNotice + j.RtIdDestAutoCommit + j.RtIdDestInHid))
                     {
-                        Pubfunc.f_mergeSet(j.DelTriggerTmpIds, ref g, ',');
-                        Pubfunc.f_mergeSet(j.LockTmpIds, ref h, ',');
-                        Pubfunc.f_mergeSet(j.NoticeTmpIds, ref i, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInLockDelete, ref g, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInLock, ref h, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInNotice, ref i, ',');
 
-                        Pubfunc.f_mergeSet(j.RelaTmpIds, ref k, ',');
-                        Pubfunc.f_mergeSet(j.OrderTmpIds, ref l, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestAutoCommit, ref k, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInHid, ref l, ',');
 						
-						m = j.DelTriggerTmpIds;
-                        Pubfunc.f_mergeSet(j.LockTmpIds, ref m, ',');
-						Pubfunc.f_mergeSet(j.NoticeTmpIds, ref m, ',');
-                        Pubfunc.f_mergeSet(j.RelaTmpIds, ref m, ',');
-                        Pubfunc.f_mergeSet(j.OrderTmpIds, ref m, ',');
+						m = j.RtIdDestInLockDelete;
+                        Pubfunc.f_mergeSet(j.RtIdDestInLock, ref m, ',');
+						Pubfunc.f_mergeSet(j.RtIdDestInNotice, ref m, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestAutoCommit, ref m, ',');
+                        Pubfunc.f_mergeSet(j.RtIdDestInHid, ref m, ',');
                         // The merged id list becomes SQL string literals: embedded quotes are
                         // doubled and each comma becomes a literal separator, so "12,15" becomes
                         // "'12','15'". A null list becomes "''".
@@ -360,7 +360,7 @@ using CLDBCommon;
                         m_oDba.ExecSql( ref d, f);
 
                         e = e.Replace(RulePubFunc.cst_SysVar_RtId, m);
-                        ExecClearChg(e, j.DtNameDest);
+                        ExecSqlWithCopies(e, j.DtNameDest);
                     }
                 }
             }
@@ -369,14 +369,14 @@ using CLDBCommon;
                 // transaction. Empty lists are skipped.
                 cTmpRepo rep = new cTmpRepo();
                 rep.JoinTrans(this);
-                if (!string.IsNullOrEmpty(g)) rep.delTrigger(g);
-                if (!string.IsNullOrEmpty(h)) rep.modifyToLocked(h);
-                if (!string.IsNullOrEmpty(l)) rep.delByOrder(l);
+                if (!string.IsNullOrEmpty(g)) rep.LockDeleteViewsByRtIds(g);
+                if (!string.IsNullOrEmpty(h)) rep.LockViewsByRtIds(h);
+                if (!string.IsNullOrEmpty(l)) rep.HideViewsByRtIds(l);
                 if (!string.IsNullOrEmpty(i))
                 {
                     ESTmpNoticeRepo rep2 = new ESTmpNoticeRepo();
                     rep2.JoinTrans(this);
-                    rep2.makeNoticeRegister(i);
+                    rep2._RenewTodayTmpNotices(i);
                 }
             }
         }
@@ -399,7 +399,7 @@ using CLDBCommon;
             {
                 cRuleBaseRepo rep = new cRuleBaseRepo();
                 rep.Connect(this.m_oConnState, "", "");
-                cls = rep.getRuleBases(rtId, alType, trans); //获取规则对象
+                cls = rep.GetUpdRulesByRt(rtId, alType, trans); //获取规则对象
                 if (cls == null) ThrowError(rep.ErrInfo);
             }
 
@@ -431,14 +431,14 @@ using CLDBCommon;
             ClearErr();
             try
             {
-                yt.init();
+                yt.gyl();
                 // yr is packed once after the reversal, so it is cleared first to avoid packing
                 // rules left from an earlier call.
                 yr.Clear();
-                SetNewFilter();
+                ada();
                 // The return value decides whether the zj batch is applied on success and cleared
                 // on failure.
-                singleStep = CheckTrailDir();
+                singleStep = acz();
                 BeginTrans(ref flag);
                 if (undoAllNextSteps)
                 {
@@ -451,7 +451,7 @@ using CLDBCommon;
                 // wiSet is filled during the reversal when the caller passes none.
                 cWorkItem wi = wiSet.Item(wiId);
 
-                AddSync(CESEnum_SyncQueueOp.Undo, st.db, wi.RtId, "", wiId, "", "", undoAllNextSteps, 0, "");
+                InsertSyncQueue(CESEnum_SyncQueueOp.Undo, st.db, wi.RtId, "", wiId, "", "", undoAllNextSteps, 0, "");
 
                 DBHelper.LogAction(this.m_oDba, this.m_oConnState, GetErrMsg(35527), GetErrMsg(35528, wiId + ":" + wi.Desc),
                     wi.RtId, wi.RcId, wiId, CESEnum_LogType.UserOperation);
@@ -481,7 +481,7 @@ using CLDBCommon;
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
                     // Runs only after a successful commit. The download list is delWiIds plus
                     // wiId, e.g. "7,9" and "5" give "7,9,5".
-                    AddDowloadAll(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
+                    aex(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
                 }
                 return fh;
             }
@@ -518,7 +518,7 @@ using CLDBCommon;
             if (wiSet == null)
             {
                 wiSet = new cWorkItems();
-                lg= yt.getOne(wiId, ref wiSet);
+                lg= yt.CanUndo(wiId, ref wiSet);
                 if (checkExists && !lg) ThrowError(yt.ErrInfo);
             }
             cWorkItem wi = wiSet.Item(wiId);
@@ -528,14 +528,14 @@ using CLDBCommon;
             int piTmpId = wi.TId;
             string piTmpName = wi.TName;
             // Delete rules are loaded for the work item's template id.
-            cRules li = getRuleClass(rtId, 2.ToString(), piTmpId);
-            getDelQry(li, rtId, rcId, ref delWiIds, ref saveResult, propertyce, yj.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
+            cRules li = GetCachedRules(rtId, 2.ToString(), piTmpId);
+            ExecRules(ref saveResult, li, rtId, rcId, ref delWiIds, propertyce, yj.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
 
             //将缓存转储修改规则的计算表达式删除,保证下次签名生成时刷新生效
             CreateCalFld(rtId, rcId, piTmpId, false, null, true);
             // Removing the item updates wiSet, delWiIds and delRcIds for the caller; a failure
             // aborts the undo.
-            if (!yt.DeleteWiFromList(wi, ref wiSet, ref delWiIds, ref delRcIds, oneStep))
+            if (!yt.UndoWorkitem(wi, ref wiSet, ref delWiIds, ref delRcIds, oneStep))
             {
                 ThrowError(yt.ErrInfo);
             }
@@ -553,15 +553,15 @@ using CLDBCommon;
         {
             string rcId;
             string rcIds = "";
-            cWorkItem startWi = yt.getWorkItem(wiId);
+            cWorkItem startWi = yt.GetWorkItem(wiId);
             rcId = startWi.RcId;
             string piId = "";
             cWorkItemRepo wiRep = new cWorkItemRepo();
             wiRep.JoinTrans(this);
             rcIds = rcId;
-            wiRep.getNextRcIds(rcId, ref rcIds);
+            wiRep.getLinkedRcIds(rcId, ref rcIds);
             string keepRcIds = "";
-            wiRep.getKeepRcIds(startWi.RcId, ref keepRcIds);
+            wiRep.getParallelRcIds(startWi.RcId, ref keepRcIds);
             string[] ids = rcIds.Split(',');
             // Records are walked from the end of the list, so records created by later steps are
             // undone before the earlier records they came from.
@@ -572,7 +572,7 @@ using CLDBCommon;
                 // handles the start record itself.
                 if (ids[p] != rcId && Pubfunc.ItemExists(ids[p], keepRcIds, ",")) continue;
                 wiSet = new cWorkItems();
-                wiRep.getWorkItemsByRcId(ids[p], ref piId, ref wiSet);
+                wiRep.getRcWorkItems(ids[p], ref piId, ref wiSet);
                 if (wiSet.Count == 0) continue;
                 // A record created by a later step is removed together with its whole process, and
                 // its id is reported back through delRcIds.
@@ -606,10 +606,10 @@ using CLDBCommon;
                         {
                             //并行分支的其他工作项一并撤消
                             cWorkItems branches = new cWorkItems();
-                            wiRep.getParallelWorkItems(wi.SourceWiId, ref branches);
+                            wiRep.getNextWis(wi.prevWi, ref branches);
                             foreach (cWorkItem branch in branches)
                             {
-                                if (branch.WiId == wi.WiId || branch.WiId == wi.SourceWiId) continue;
+                                if (branch.WiId == wi.WiId || branch.WiId == wi.prevWi) continue;
                                 if (!wiSet.ContainsKey(branch.WiId))
                                 {
                                     wiSet.Add(branch.WiId, branch, 0);
@@ -648,7 +648,7 @@ using CLDBCommon;
         /// <returns></returns>
         public bool NextStepsHasCom(string wiId)
         {
-            return yt.NextStepsHasCom(wiId);
+            return yt.HasDoneWorkItem(wiId);
         }
 
 
@@ -762,8 +762,8 @@ using CLDBCommon;
         public bool CaseOpen(ref cOpenResult result, string rcId, bool readOnly, string wiId = "", bool noCheckAuth = false, bool noError = false, bool getFile = false, string localPath = "", bool onlyShowCompletedFlds = false, bool IgnoreNfsErr = false, bool enableShareDoc = false, bool forExport = false)
         {
             this.ClearErr();
-            this.AddCheckStyle();
-            SetNewFilter();
+            this.adb();
+            ada();
             // A user id of 0 is refused unless authorization checks are turned off.
             if ((!noCheckAuth) && this.yj.UserId == 0) ThrowError( 53168);
             // The counter started here is closed in the finally block with the record's rtId, so
@@ -793,11 +793,11 @@ using CLDBCommon;
                 {
 
                     // Same pattern: 53114 for a read-only open, 53115 for an edit open.
-                    if (!wiRep.getOne(wiId, this.yj.UserId, readOnly, ref wi)) ThrowError(53114 + (readOnly ? 0 : 1));
+                    if (!wiRep.getCheckOutWi(wiId, this.yj.UserId, readOnly, ref wi)) ThrowError(53114 + (readOnly ? 0 : 1));
                 }
                 else
                 {
-                    wi = wiRep.getOne(wiId);
+                    wi = wiRep.getWorkItem(wiId);
                 }
                 result.piId = wi.PiId;
                 result.wftId = wi.TId;
@@ -807,16 +807,16 @@ using CLDBCommon;
                 result.saveRetData =wi.SaveRetData;
                 result.taskReadOnly = wi.IfReadOnly;
                 //末提交后，先打开，再点保存
-                ked2 = wi.State == CESEnum_wiState.wiState_Com || (wi.State == CESEnum_wiState.wiState_Doing && wi.State1 == CESEnum_wiState1.wiState_Save)
-                    || (wi.State == CESEnum_wiState.wiState_Doing && wi.State1 == CESEnum_wiState1.wiState_Back && wi.First>0)
-                    || (wi.State == CESEnum_wiState.wiState_Doing && wi.State1 == CESEnum_wiState1.wiState_Normal && wi.First ==1);
+                ked2 = wi.State == CESEnum_wiState.wiState_Com || (wi.State == CESEnum_wiState.wiState_Open && wi.State1 == CESEnum_wiState1.wiState_Save)
+                    || (wi.State == CESEnum_wiState.wiState_Open && wi.State1 == CESEnum_wiState1.wiState_Back && wi.First>0)
+                    || (wi.State == CESEnum_wiState.wiState_Open && wi.State1 == CESEnum_wiState1.wiState_Normal && wi.First ==1);
                 // States that may carry temp-saved data are: completed; in progress after a save;
                 // in progress after a send-back with First > 0; in progress and normal with First
                 // == 1. This guess is then checked against the _wi tables of created simple
                 // tables.
                 if (ked2)
                 {
-                    ESRtTables rts = getRtClass(rch.RtId);
+                    ESRtTables rts = GetRtTables(rch.RtId);
                     kedTmp = "";
 
                     foreach (ESRtTable trg in rts)
@@ -863,7 +863,7 @@ using CLDBCommon;
                 // HasCaseAuth returns instead of the _wi query, and both are passed to
                 // cAuthDataForEdit below.
                 ked3 = true;
-                if (!am.HasCaseAuth(ref kedTmp, rch.RtId, rcId, this.yj.UserId, readOnly, null))
+                if (!am.CheckOpenAuth(ref kedTmp, rch.RtId, rcId, this.yj.UserId, readOnly, null))
                     ThrowError(53112 + (readOnly ? 0 : 1));
             }
 
@@ -889,7 +889,7 @@ using CLDBCommon;
                     // starts.
                     if (enableShareDoc || rch.Opened == false || (rch.Opened == true && ked == true))
                     {
-                        if (!Open(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
+                        if (!adp(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
                     }
                 }
                 this.BeginTrans(ref fa);
@@ -903,22 +903,22 @@ using CLDBCommon;
                 string ky = "";
                 cTmpRepo rep2 = new cTmpRepo();
                 rep2.Connect(this.m_oConnState, "");
-                rep2.getModel(yn, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
+                rep2.PrepareLocalTemplate(yn, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
                 yn.Close();
                 // An edit open loads edit authorization and locked fields; a read-only open loads
                 // all authorization data.
                 if (!readOnly)
                 {
-                    loadAuthDataForEdit(kh, this.yj.UserId, result.wftId,true);
-                    result.lockFlds = cAuthForEditSingle(kh, this.ym.EditFlds);
+                    InitLockAndHiddenInf(kh, this.yj.UserId, result.wftId,true);
+                    result.lockFlds = GetLockedFlds(kh, this.ym.afj);
                 }
                 else
                 {
-                    this.ym.RtId = kh;
-                    this.ym.AuthData = loadAuthData(kh, "*");
-                    this.SetAuthData();
+                    this.ym.afi = kh;
+                    this.ym.afp = GetFldsBase64(kh, "*");
+                    this.SaveLockAndHiddenInf();
                 }
-                result.hideFlds = cAuthDataForEdit(kh, this.yj.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
+                result.hideFlds = GetHiddenFlds(kh, this.yj.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
                 if (DBHelper.NeedDownLoadXlsFile(m_oConnState))
                 {
                     string jfilename = ki + "." + kt;
@@ -926,7 +926,7 @@ using CLDBCommon;
                     // The stored file may come back under another name through jfilename, so the
                     // path is rebuilt. Without a stored file, the template from getModel is copied
                     // in its place.
-                    if(DownLoadRepCaseFile(kh, rcId, ref jfilename, fb))
+                    if(adj(kh, rcId, ref jfilename, fb))
                     {
                         jfilepath = fb + Path.DirectorySeparatorChar + jfilename;
                         result.withFile = true;
@@ -942,13 +942,13 @@ using CLDBCommon;
 
                 // The work item id is recorded for the download only when temp-saved data was
                 // found.
-                addToDownLoadList(ki, kh, rcId, ked2 ? wiId : "", false, false);
+                adk(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
-                if (!readOnly && !string.IsNullOrEmpty(ym.EditFlds))
+                if (!readOnly && !string.IsNullOrEmpty(ym.afj))
                 {
-                    createRelativeFld(kh, ki, this.yj.UserId,ym.EditFlds , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    abk(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
-                creAuthData(result.rtId, result.kk);
+                abp(result.rtId, result.kk);
 
                 // Picture and link failures set nfsErr and abort the open unless IgnoreNfsErr is
                 // set. The link copy never passes forExport.
@@ -968,7 +968,7 @@ using CLDBCommon;
 
                 if (this.m_oConnState.loginInfo.appNo == 2 && this.m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
-                    rep2.delDoc(kh);
+                    rep2.MoveTmpPics(kh);
                 }
                 rep.setNotReadPass(ki, rcId);
 
@@ -978,7 +978,7 @@ using CLDBCommon;
 
                  if (ked) {
                     wiRep.JoinTrans(this);
-                    if (!wiRep.TempSavedRcid(wiId, this.yj.UserId))
+                    if (!wiRep.setWiOpened(wiId, this.yj.UserId))
                     {                        
                         this.ThrowError(wiRep.ErrDescription);
                     }

@@ -32,7 +32,7 @@ public partial class cESM : BaseDBOperator
 
     private void adk(string kk, string rtId, string rcId, string wiId = "", bool isImport = false, bool isDocParaEdit = false)
     {
-        ESRtTables eSRtTables = abx(rtId);
+        ESRtTables eSRtTables = GetRtTables(rtId);
         bool isNeedSaveXTabRowCol = false;
         foreach (ESRtTable item in eSRtTables)
         {
@@ -88,7 +88,7 @@ public partial class cESM : BaseDBOperator
                 // working table always has a row for this kk.
                 bOTable.SetFldValue("kk", kk);
                 bOTable.SetFldValue("rn", 1);
-                if (!bOTable.Add2DB(-1, "kk,rn", ignoreAutoComp: true))
+                if (!bOTable.Add2DB(-1, "kk,rn", generateSysId: false))
                 {
                     ThrowError(pTab.ErrInfo);
                 }
@@ -132,7 +132,7 @@ public partial class cESM : BaseDBOperator
                 {
                     // Only string and text fields are decrypted, and only when non-empty.
                     if (field.BaseType == CESEnum_BaseType.esBaseTypeString || 
-                        field.BaseType == CESEnum_BaseType.esBaseTypeTxt)
+                        field.BaseType == CESEnum_BaseType.esBaseTypeNText)
                     {
                         if (value != null && value.ToString() != "")
                         {
@@ -141,7 +141,7 @@ public partial class cESM : BaseDBOperator
                     }
                 }
 
-                bOTable.SetFldValue(text, value, num, useTagFind: false, null, (Enum_FldValueState)(flag ? 1 : 0));
+                bOTable.SetFldValue(text, value, num, fromDB: false, null, (Enum_FldValueState)(flag ? 1 : 0));
             }
             // Simple tables clear rn, cn and mark on every row.
             bOTable.SetFldValue("rn", null, num);
@@ -151,7 +151,7 @@ public partial class cESM : BaseDBOperator
             num++;
         }
         boTableRecsFromWritedDb.Dispose();
-        if (!bOTable.Add2DB(-1, "", ignoreAutoComp: true))
+        if (!bOTable.Add2DB(-1, "", generateSysId: false))
         {
             ThrowError(bOTable.ErrInfo);
         }
@@ -160,7 +160,7 @@ public partial class cESM : BaseDBOperator
     private void adm(string kk, ESRtTable pTab, ref bool isNeedSaveXTabRowCol, string rcId, string wiId = "", bool isImport = false, int headMark = 0, bool isDocParaEdit = false)
     {
         bool flag = pTab.Style == CESEnum_TabStyle.cross;
-        BOTable bOTable = pTab.GetBOTable(headMark);
+        BOTable bOTable = pTab.GetBOTableForCross(headMark);
         bOTable.JoinTrans(localDba);
         bOTable.SetFilter("kk", kk);
         if (!bOTable.Delete())
@@ -250,7 +250,7 @@ public partial class cESM : BaseDBOperator
                     if (field.DataEncrypt)
                     {
                         if (field.BaseType == CESEnum_BaseType.esBaseTypeString
-                            || field.BaseType == CESEnum_BaseType.esBaseTypeTxt)
+                            || field.BaseType == CESEnum_BaseType.esBaseTypeNText)
                         {
                             if (value != null && value.ToString() != "")
                             {
@@ -259,7 +259,7 @@ public partial class cESM : BaseDBOperator
                         }
                     }
 
-                    bOTable.SetFldValue(text, value, num, useTagFind: false, null, (Enum_FldValueState)(flag2 ? 1 : 0));
+                    bOTable.SetFldValue(text, value, num, fromDB: false, null, (Enum_FldValueState)(flag2 ? 1 : 0));
                 }
             }
             boTableRecsFromWritedDb.MoveNext();
@@ -267,7 +267,7 @@ public partial class cESM : BaseDBOperator
             num4++;
         }
         boTableRecsFromWritedDb.Dispose();
-        if (!bOTable.Add2DB(-1, "", ignoreAutoComp: true))
+        if (!bOTable.Add2DB(-1, "", generateSysId: false))
         {
             ThrowError(bOTable.ErrInfo);
         }
@@ -319,7 +319,7 @@ public partial class cESM : BaseDBOperator
             if (!field.IsVirtual && (pTab.Style != CESEnum_TabStyle.cross || xTabHeadMark < 0 || field.HeadMark == xTabHeadMark))
             {
                 text3 = SqlHelper.AddSquareBrackets(field.RealName, m_oDba.DBMSType);
-                text2 = text2.f_appItemToList($"dt.{text3} as F{field.Id}");
+                Pubfunc.f_appItemToList($"dt.{text3} as F{field.Id}", ref text2);
             }
         }
         if (text2 == "")
@@ -337,15 +337,15 @@ public partial class cESM : BaseDBOperator
         // ExcelServerRN, and the cross body also selects ExcelServerCN as cn.
         if (pTab.Style != CESEnum_TabStyle.cross || xTabHeadMark != 2)
         {
-            text2 = text2.f_appItemToList("dt.ExcelServerRN as rn");
+            Pubfunc.f_appItemToList("dt.ExcelServerRN as rn", ref text2);
         }
         if (pTab.Style == CESEnum_TabStyle.cross && xTabHeadMark == 2)
         {
-            text2 = text2.f_appItemToList("dt.ExcelServerCN as rn");
+            Pubfunc.f_appItemToList("dt.ExcelServerCN as rn", ref text2);
         }
         if (pTab.Style == CESEnum_TabStyle.cross && xTabHeadMark == 0)
         {
-            text2 = text2.f_appItemToList("dt.ExcelServerCN as cn");
+            Pubfunc.f_appItemToList("dt.ExcelServerCN as cn", ref text2);
             text4 = text4 + ",cn";
         }
         cESParams paramsObj = new cESParams();
@@ -397,10 +397,10 @@ public partial class cESM : BaseDBOperator
                 // exception is caught below and returns false.
                 if (adp(ref openTime, array[i], enableShareDoc, flag ? array2[i] : "", "", ignoreOpenState))
                 {
-                    text = text.f_appItemToList(array[i], ",");
+                    Pubfunc.f_appItemToList(array[i], ref text, ",");
                     if (flag)
                     {
-                        text2 = text2.f_appItemToList(array2[i], ",");
+                        Pubfunc.f_appItemToList(array2[i], ref text2, ",");
                     }
                 }
                 else
@@ -491,12 +491,12 @@ public partial class cESM : BaseDBOperator
 
             // A shared checkout is confirmed only when the encrypted cloud-docs suite is in use.
             // Otherwise a shared open falls through to the error path below.
-            if (base.Project != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
+            if (base.dba != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
             {
                 if (enableShareDoc && iESRecordset.get_fieldsInt("OpenState") == 2 && iESRecordset.get_fieldsInt("OpenBy") == userId)
                 {
                     ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();
-                    eSShareDocRepo.Connect(base.Project);
+                    eSShareDocRepo.Connect(base.dba);
                     eSShareDocRepo.CheckOut(rcId, userId, userName, openTime);
                     return true;
                 }
@@ -564,12 +564,12 @@ public partial class cESM : BaseDBOperator
                 return true;
             }
 
-            if (base.Project != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
+            if (base.dba != null && ESUtil.IsUseEncryptFile(m_oConnState, ESEnum_Suite.ESCloudDocs))
             {
                 if (enableShareDoc && iESRecordset.get_fieldsInt("State") == 0 && iESRecordset.get_fieldsInt("CheckoutBy") == userId)
                 {
                     ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();
-                    eSShareDocRepo.Connect(base.Project);
+                    eSShareDocRepo.Connect(base.dba);
                     eSShareDocRepo.CheckOut(rcId, userId, userName, iESRecordset.get_fieldsDate("OpenTime"));
                     return true;
                 }
@@ -612,22 +612,22 @@ public partial class cESM : BaseDBOperator
 
     public bool CaseSave(string kk, string rtId, string rcId, ref string fldsHasAutoId, ref string prompt, ref string openIds, ref string wiIds, ref string openWordFiles, ref string reSaveRcIds, bool isNewCase = false, string wiId = "", int wftId = 0, string wftName = "", bool temporary = false, int userId = 0, string nextWfts = "", bool wiReadOnly = false, string formFile = "", string location = "", bool isCaxForm = false, DBAgent dbAgent = null, ESShareDocUpdStack updStack = null)
     {
-        yu = kk;
+        tmpSession.Key = kk;
         bool flag = false;
         bool flag2 = false;
             
         cSaveResult cSaveResult = null;
         try
         {
-            acn();
+            ClearWordTmpDir();
             ClearErr();
-            int num2 = fh.gpx(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? yj.UserId : userId);
+            int num2 = PerFormance.Count(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? yj.UserId : userId);
             bool flag3 = !string.IsNullOrEmpty(wiId);
             ada();
             adb();
             flag = zj.cak();
-            yq = abx(rtId);
-            abg(rtId, wftId);
+            yq = GetRtTables(rtId);
+            SetLockAndHiddenInf(rtId, wftId);
             bool isNormalSave = false;
             bool isStandSave = false;
             bool isCasePromiseSave = false;
@@ -638,12 +638,12 @@ public partial class cESM : BaseDBOperator
 
             if (!isNewCase && wftId == 0)
             {
-                adf(rtId, rcId, 0, true, null, true);
+                CreateCalFld(rtId, rcId, 0, true, null, true);
                 if (userId == 0)
                 {
                     userId = yj.UserId;
                 }
-                abu(rtId, rcId, kk, userId, 0, "", false, true, true, false, null, "");
+                ExecRules(rtId, rcId, kk, userId, 0, "", false, true, true, false, null, "");
             }
             if (!string.IsNullOrEmpty(formFile))
             {
@@ -659,7 +659,7 @@ public partial class cESM : BaseDBOperator
             prompt = cSaveResult.sPrompt;
             fldsHasAutoId = cSaveResult.fldsHasAutoId;
             reSaveRcIds = cSaveResult.ReSaveRcIds;
-            wiIds = wiIds.f_appItemToList(cSaveResult.newNormalWiIds);
+            Pubfunc.f_appItemToList(cSaveResult.newNormalWiIds, ref wiIds);
             ESStdAutoIdRepo eSStdAutoIdRepo = new ESStdAutoIdRepo();
             eSStdAutoIdRepo.JoinTrans(this);
             if (!eSStdAutoIdRepo.MarkUsed(rcId, wiId))
@@ -694,7 +694,7 @@ public partial class cESM : BaseDBOperator
                     eSLocationRepo.SaveCaseLocation(eSLocation, rcId, longitude, latitude);
                 }
             }
-            ade(yr);
+            PackDeletedRules(yr);
             if (updStack != null)
             {
                 ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();
@@ -707,24 +707,24 @@ public partial class cESM : BaseDBOperator
             // caller.
             if (!isCaxForm)
             {
-                // If the commit step fails after zj.cak began, zj.caj is called before returning
+                // If the commit step fails after zj.cak began, zj.ClearBatch is called before returning
                 // false.
                 if (!adu(ref flag2, kk))
                 {
                     if (flag)
                     {
-                        zj.caj();
+                        zj.ClearBatch();
                     }
                     return false;
                 }
-                if (!CommitDataWriterWorkItems(ref wiIds, sendIMA: false, isMOfflineSave: false, dbAgent))
+                if (!CommitDataWriterWorkItems(ref wiIds, false, false, dbAgent))
                 {
                     return false;
                 }
                 if (flag)
                 {
-                    zj.cbp();
-                    zj.cai();
+                    zj.ApplyDelete();
+                    zj.EndBatch();
                 }
                 List<ESRtField> stdAutoIdFlds = yq.GetStdAutoIdFlds();
                 eSStdAutoIdRepo.FreeUsed_(stdAutoIdFlds, rcId, flag3);
@@ -735,7 +735,7 @@ public partial class cESM : BaseDBOperator
                 if (flag3 && adt())
                 {
                     string text2 = wiIds;
-                    text2 = text2.f_appItemToList(wiId);
+                    Pubfunc.f_appItemToList(wiId, ref text2);
                     aex(text2, wiId);
                 }
                 // Tables listed in BigTableHasAutoId are reloaded from the database after the
@@ -780,7 +780,7 @@ public partial class cESM : BaseDBOperator
                 cIMA.SendMsgNotify(m_oConnState, CESEnum_IMesop.esopRuleMessageApply);
             }
 
-            fh.gpy(ref m_oConnState, m_oConnState.db, num2, "", rtId);
+            PerFormance.Count(ref m_oConnState, m_oConnState.db, num2, "", rtId);
 
             return true;
         }
@@ -790,7 +790,7 @@ public partial class cESM : BaseDBOperator
             CesDebug.UnitTest_DEBUG("cESM.CaseSave ex:" + ex.ToString(), "ces_cax_log.txt");
             if (flag)
             {
-                zj.caj();
+                zj.ClearBatch();
             }
             RollbackTrans(ref flag2);
             return false;
@@ -804,9 +804,9 @@ public partial class cESM : BaseDBOperator
             if (cSaveResult != null)
             {
                 // openIds is copied whenever a save result was created, including failure paths
-                // after that point. yu is cleared only in that case.
+                // after that point. The temp session key is cleared only in that case.
                 openIds = cSaveResult.OpenIds;
-                yu = "";
+                tmpSession.Key = "";
             }
         }
     }
@@ -836,7 +836,7 @@ public partial class cESM : BaseDBOperator
             {
                 return false;
             }
-            if (!CommitDataWriterWorkItems(ref wiIds, sendIMA: false, isMOfflineSave: false))
+            if (!CommitDataWriterWorkItems(ref wiIds, false, false))
             {
                 return false;
             }
@@ -844,14 +844,14 @@ public partial class cESM : BaseDBOperator
             {
                 aex(wiIds, wiIds);
             }
-            zj.cbp();
-            zj.cai();
+            zj.ApplyDelete();
+            zj.EndBatch();
             return true;
         }
         catch (Exception ex)
         {
             SetErr("Error in cESM.CaseSave: " + ex.Message);
-            zj.caj();
+            zj.ClearBatch();
             return false;
         }
         finally

@@ -79,7 +79,7 @@ public partial class cESM : BaseDBOperator
         {
             if (ifPrepare)
             {
-                zj.cam();
+                zj.cak();
             }
         }
     }
@@ -99,14 +99,14 @@ public partial class cESM : BaseDBOperator
             userId = yj.UserId;
         }
 
-        CESType_Operator oper = aav(userId);
-        abt();
+        CESType_Operator oper = GetOperator(userId);
+        EnsureRuleAgent();
         yo.InitForApp(rtId, userId, rcId, dataKey, routeId, yq, null, false);
 
         if (step != 0 && !string.IsNullOrEmpty(wiId))
         {
             cWorkItemRepo wiRepo = new cWorkItemRepo();
-            wiRepo.Connect(m_oDba); wiRepo.hik(step, wiId);
+            wiRepo.Connect(m_oDba); wiRepo.setWorkItemNextWiCompNums(step, wiId);
         }
 
         if (!ifTmpSave && !SyncQueueImport)
@@ -123,13 +123,13 @@ public partial class cESM : BaseDBOperator
         {
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(localDba);
-            bool tmpFlag = tmpRepo.bee(rtId);
-            zj.cao(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
+            bool tmpFlag = tmpRepo.NeedMakeThumbnail(rtId);
+            zj.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
         }
 
         if (hasLink)
         {
-            zj.cao(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, false, true);
+            zj.CaseSave(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, false, true);
         }
 
         if (hasSpecial)
@@ -156,7 +156,7 @@ public partial class cESM : BaseDBOperator
             }
             else
             {
-                yo.ajo.Add(RulePubFunc.cst_SysVar_Starter, yt.han(rcId));
+                yo.ajo.Add(RulePubFunc.cst_SysVar_Starter, yt.GetStarterName(rcId));
             }
         }
 
@@ -166,7 +166,7 @@ public partial class cESM : BaseDBOperator
             ThrowError("Error in cESM._CaseSave: " + ResourceExternal.ErrMsg(53136));
         }
 
-        aaz(rtId, ref rcId, ref oper, actionName, ifConvert, wiId, ifAdd && ifTmpSave ? 0 : 1, false);
+        StartPagingInfo(rtId, ref rcId, ref oper, actionName, ifConvert, wiId, ifAdd && ifTmpSave ? 0 : 1, false);
 
         bool ifEnd = false;
         if (!string.IsNullOrEmpty(wiId))    //案件或自动提交
@@ -184,7 +184,7 @@ public partial class cESM : BaseDBOperator
 
         if (!ifTmpSave)
         {
-            abu(ref saveResult, rtId, rcId, dataKey, userId, step, routeId, false, true, false, ifAdd ? true : ifEnd, null, memo);
+            ExecRules(ref saveResult, rtId, rcId, dataKey, userId, step, routeId, false, true, false, ifAdd ? true : ifEnd, null, memo);
             cTmpRepo repo = zn;
             if (repo == null)
             {
@@ -200,24 +200,24 @@ public partial class cESM : BaseDBOperator
 
             if (tmp.IfLockByExp)
             {
-                repo.bdi(rtId, 0, 5, rcId, wiId);
+                repo.AddTrigger_DependDate(rtId, 0, 5, rcId, wiId);
             }
 
             if (tmp.IfLockDeleteByExp)
             {
-                repo.bdi(rtId, 1, 5, rcId, wiId);
+                repo.AddTrigger_DependDate(rtId, 1, 5, rcId, wiId);
             }
 
             if (tmp.IfHidByExp)
             {
-                repo.bdi(rtId, 2, 5, rcId, wiId);
+                repo.AddTrigger_DependDate(rtId, 2, 5, rcId, wiId);
             }
 
             if (tmp.HasNoticeExp)
             {
                 ESTmpNoticeRepo noticeRepo = new ESTmpNoticeRepo();
                 noticeRepo.JoinTrans(this);
-                noticeRepo.dbn(rtId, rcId);
+                noticeRepo._RenewStateAfterCaseSave(rtId, rcId);
             }
         }
 
@@ -244,7 +244,7 @@ public partial class cESM : BaseDBOperator
                 syncOp = CESEnum_SyncQueueOp.Do;
             }
 
-            aeu(syncOp, st.db, rtId, rcId, wiId, "", extInfo, false, step, dataKey);
+            InsertSyncQueue(syncOp, st.db, rtId, rcId, wiId, "", extInfo, false, step, dataKey);
         }
 
         string logTitle = "";
@@ -302,7 +302,7 @@ public partial class cESM : BaseDBOperator
                 IDBAccessor dba = DBHelper.CreateDba(st, "");
                 ESRtFieldRepo fldRepo = new ESRtFieldRepo();
                 fldRepo.Connect(dba);
-                fldRepo.cpg(tmpTable, tab.Fields, Enum_DataEncrypt_TriggerType.ByCaseSave, true, tab.Style == CESEnum_TabStyle.cross, dataKey);
+                fldRepo.EncryptFields(tmpTable, tab.Fields, Enum_DataEncrypt_TriggerType.ByCaseSave, true, tab.Style == CESEnum_TabStyle.cross, dataKey);
                 if (!dba.CommitTrans())
                 {
                     dba.RollbackTrans(); ThrowError(dba.errDescription);
@@ -316,11 +316,11 @@ public partial class cESM : BaseDBOperator
 
         bool hasWi = !string.IsNullOrEmpty(wiId);
         string rtId = tab.RtId;
-        BOTable mainTab = tab.crj(m_oDba.DBMSType, "", false); mainTab.JoinTrans(this);
+        BOTable mainTab = tab.GetExcuBOTable(m_oDba.DBMSType, "", false); mainTab.JoinTrans(this);
         BOTable wiTab = null;
         if (hasWi)
         {
-            wiTab = tab.crj(m_oDba.DBMSType, "_wi"); wiTab.JoinTrans(this);
+            wiTab = tab.GetExcuBOTable(m_oDba.DBMSType, "_wi"); wiTab.JoinTrans(this);
         }
 
         bool ifUpdate = tab.Style == CESEnum_TabStyle.simple && !ifAdd;
@@ -348,7 +348,7 @@ public partial class cESM : BaseDBOperator
             if (tab.Style != CESEnum_TabStyle.simple)
             {
                 mainTab.SetFilter("ExcelServerRcId", rcId);
-                if (!mainTab.Delete(true, 0, tab.cqa))
+                if (!mainTab.Delete(true, 0, tab.SupportTrans))
                 {
                     ThrowError(mainTab.ErrInfo);
                 }
@@ -415,7 +415,7 @@ public partial class cESM : BaseDBOperator
             if (tab.Style == CESEnum_TabStyle.cross && tab.NotSaveEmptyVal)
             {
                 skipEmpty = true;
-                keyFld = tab.Fields.FirstOrDefault(afd);
+                keyFld = tab.Fields.FirstOrDefault(f => f.HeadMark == 0);
             }
 
             object val = null;
@@ -489,15 +489,12 @@ public partial class cESM : BaseDBOperator
                             {
                                 if (val.ToString().StartsWith("(DownloadUrlToBeGenerated)"))
                                 {
-                                    cESM.bi urlKey = new cESM.bi
-                                    {
-                                        agj = val.ToString().Split('|')[0].Replace("(DownloadUrlToBeGenerated)", "")
-                                    };
+                                    string urlKey = val.ToString().Split('|')[0].Replace("(DownloadUrlToBeGenerated)", "");
                                     string url = val.ToString().Split('|')[1];
                                     string fileKey = "";
-                                    if (picLinkMap.ContainsValue(urlKey.agj))
+                                    if (picLinkMap.ContainsValue(urlKey))
                                     {
-                                        fileKey = picLinkMap.FirstOrDefault(urlKey.agk).Key;
+                                        fileKey = picLinkMap.FirstOrDefault(kv => kv.Value == urlKey).Key;
                                         if (!string.IsNullOrEmpty(fileKey))
                                         {
                                             url = string.Format(url, fileKey, Pubfunc.MD5_Str(rcId));
@@ -558,7 +555,7 @@ public partial class cESM : BaseDBOperator
             if (tab.Style == CESEnum_TabStyle.simple && ifUpdate)
             {
                 mainTab.SetFilter("ExcelServerRcId", rcId);
-                if (!mainTab.UpdateByFilter(updFlds, tab.cqa))
+                if (!mainTab.UpdateByFilter(updFlds, tab.SupportTrans))
                 {
                     ThrowError(mainTab.ErrInfo);
                 }
@@ -567,7 +564,7 @@ public partial class cESM : BaseDBOperator
             else
             {
                 mainTab.SetFilter("ExcelServerRcId", rcId);
-                if (!mainTab.Delete(true, 0, tab.cqa))
+                if (!mainTab.Delete(true, 0, tab.SupportTrans))
                 {
                     ThrowError(mainTab.ErrInfo);
                 }
@@ -577,7 +574,7 @@ public partial class cESM : BaseDBOperator
                 }
                 else
                 {
-                    if (!mainTab.Add2DB(-1, addFlds, false, tab.cqa, false, true))
+                    if (!mainTab.Add2DB(-1, addFlds, false, tab.SupportTrans, false, true))
                     {
                         ThrowError(mainTab.ErrInfo);
                     }
@@ -617,7 +614,7 @@ public partial class cESM : BaseDBOperator
         string cond = "";
         if (tab.Style == CESEnum_TabStyle.cross && tab.NotSaveEmptyVal)
         {
-            ESRtField keyFld = tab.Fields.FirstOrDefault(afe);
+            ESRtField keyFld = tab.Fields.FirstOrDefault(f => f.HeadMark == 0);
             if (keyFld != null)
             {
                 cond = " and F{0} is not null";
@@ -703,7 +700,7 @@ public partial class cESM : BaseDBOperator
 
             cWorkItemRepo cwirepo = new cWorkItemRepo();
             cwirepo.JoinTrans(this);
-            cWorkItem cwi = cwirepo.hib(wiId);
+            cWorkItem cwi = cwirepo.getWorkItem(wiId);
             if (cwi == null)
             {
                 ThrowError(cwirepo.ErrInfo);
@@ -718,14 +715,14 @@ public partial class cESM : BaseDBOperator
             {
                 //对完成的提交WI由于会触发产生下个WI的规则，所以先UndoWi
                 cWorkItems cwis = null;
-                adg(wiId, ref delWiIds, ref sRcIds, ref cwis, ref saveResult, true, ifCheckUndo, false, "");
+                reverseCommit(wiId, ref delWiIds, ref sRcIds, ref cwis, ref saveResult, true, ifCheckUndo, false, "");
                 cwi = cwis.Item(wiId);//更新WI的规则-如果自动创建WI的规则中被重新创建，则要保留原来的refId
             }
 
             aea(cwi, ref delWiIds);
             Pubfunc.f_appItemToList(cwi.RcId, ref sRcIds);
 
-            aeu(CESEnum_SyncQueueOp.Repear, st.db, cwi.RtId, "", wiId); //YQC-1883 入队列
+            InsertSyncQueue(CESEnum_SyncQueueOp.Repear, st.db, cwi.RtId, "", wiId); //YQC-1883 入队列
 
             DBHelper.LogAction(m_oDba, m_oConnState, GetErrMsg(35527), GetErrMsg(35528, new string[] { wiId + ":" + cwi.Desc }), cwi.RtId, cwi.RcId, wiId);
 
@@ -736,20 +733,20 @@ public partial class cESM : BaseDBOperator
                 esaidrepo.JoinTrans(this);
                 esaidrepo.FreeUsed_(m_oDba, "", delWiIds);
 #if !WebMode
-                adi(delWiIds, m_oDba);
+                delSmQSend(delWiIds, m_oDba);
 #endif
             }
 
-            ade(yr);
+            PackDeletedRules(yr);
 
-            zj.caf(sRcIds);
+            zj.AddDelCases(sRcIds);
 
             if (CommitTrans(ref bInTrans))
             {
                 if (btmpData)
                 {
-                    zj.cbp();
-                    zj.cai();
+                    zj.ApplyDelete();
+                    zj.EndBatch();
                 }
 
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
@@ -772,7 +769,7 @@ public partial class cESM : BaseDBOperator
             SetErr("Error in cESM.RepearWorkItem: " + e.Message);
             if (btmpData)
             {
-                zj.caj();
+                zj.ClearBatch();
             }
 
             return false;
@@ -797,12 +794,12 @@ public partial class cESM : BaseDBOperator
         }
 
         ESRtTableRepo esrttabrepo = new ESRtTableRepo();
-        ESRtTables esrttabs = abx(wi.RtId);
+        ESRtTables esrttabs = GetRtTables(wi.RtId);
         foreach (ESRtTable esrttab in esrttabs)
         {
             if (esrttab.Created)
             {
-                esrttabrepo.cta(esrttab, m_oDba, wi.RcId);
+                esrttabrepo.CleanCaseData(esrttab, m_oDba, wi.RcId);
             }
         }
 
@@ -813,7 +810,7 @@ public partial class cESM : BaseDBOperator
 
         cWorkItemRepo cwirepo = new cWorkItemRepo();
         cwirepo.JoinTrans(this);
-        cwirepo.hih(wi, ref delWiIds);
+        cwirepo.deleteWorkItem(wi, ref delWiIds);
 
         //重复提交前清空子表中案件关联的子表数据YQC-1884
         cRepCaseRepo ferepo = new cRepCaseRepo();

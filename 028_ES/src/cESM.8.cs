@@ -24,7 +24,7 @@ public partial class cESM : BaseDBOperator
 		cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
 		cWorkItemRepo.Connect(m_oDba);
 		// The template id and name of the first work item are used for every item in the batch.
-		cWorkItem cWorkItem = cWorkItemRepo.GetById(array[0]);
+		cWorkItem cWorkItem = cWorkItemRepo.GetOne(array[0]);
 		if (cWorkItem == null)
 		{
 			ThrowError(cWorkItemRepo.ErrInfo);
@@ -180,60 +180,6 @@ public partial class cESM : BaseDBOperator
 			{
 			}
 		}
-	}
-
-	private cRuleQrys GetRuleQuerys(string rtId, int wftId)
-	{
-		cRuleQryRepo cRuleQryRepo = new cRuleQryRepo();
-		cRuleQryRepo.Connect(m_oConnState, "");
-		CESType_FilterRule cESType_FilterRule = new CESType_FilterRule();
-		cESType_FilterRule.rtIds = rtId;
-		cESType_FilterRule.wftId = wftId;
-		cESType_FilterRule.Op = 7.ToString();
-		cESType_FilterRule.RuleType = 0.ToString();
-		cRuleQrys cRuleQrys = cRuleQryRepo.GetAll(cESType_FilterRule);
-		if (cRuleQrys == null)
-		{
-			// A null result means the query failed. An empty set is valid and is returned as is.
-			ThrowError(cRuleQryRepo.ErrInfo);
-		}
-		return cRuleQrys;
-	}
-
-	private void RunQryRule(cRuleQrys rules, string rtIds, string passing_wiId, string saveFromName, int saveUserId, string passing_stdIds, cRuleAgent ruleAgent)
-	{
-		// A null or empty rule set leaves the agent untouched.
-		if (rules == null || rules.Count == 0)
-		{
-			return;
-		}
-		// The agent is shared across items. Resetting it before and after keeps rules and state
-		// from one item out of the next.
-		ruleAgent.Reset();
-		ruleAgent.InitForApp(rtIds, saveUserId, passing_wiId, passing_stdIds, saveFromName, null, null, true);
-		for (int i = 0; i < rules.Count; i++)
-		{
-			ruleAgent.AppendRuleObj(rules.Item(i), true);
-		}
-		cRuleQry cRuleQry = null;
-		bool stopMe = false;
-		string passingString = "";
-		int itemId = 0;
-		while (!ruleAgent.IsEmpty)
-		{
-			cRuleBase aRule = null;
-			ruleAgent.Pop(ref aRule);
-			cRuleQry = (cRuleQry)aRule;
-			// A rule with an empty condition always runs. Otherwise it runs only when its
-			// condition is true for this item.
-			if (cRuleQry.ExecConSpec.Length <= 0 || ruleAgent.AnswerIsTrue(cRuleQry.ExecConSpec, rtIds, passing_wiId, passing_stdIds, saveFromName))
-			{
-				// The same variable is passed to three ref outputs, so none of them is read
-				// afterwards.
-				ruleAgent.ApplyQry(false, ref stopMe, ref stopMe, ref passingString, ref stopMe, ref itemId, false);
-			}
-		}
-		ruleAgent.Reset();
 	}
 
 	/// <summary>
@@ -451,7 +397,7 @@ public partial class cESM : BaseDBOperator
 				}
 				// For example, field 12 on table 3 gives "update T3 set F12=? where kk=?", keyed
 				// by the entry from passing_stdIds.
-				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				sink_SqlStr = string.Format("update T{0} set F{1}=? where kk=?", eSRtField.RttId.ToString(), eSRtField.Id.ToString());
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", text);
@@ -515,7 +461,7 @@ public partial class cESM : BaseDBOperator
 				{
 					ThrowError($"There is no field with rtfId of {key} on template {rtId}");
 				}
-				sink_SqlStr = "update T{0} set F{1}=? where kk=?".Fmt(eSRtField.RttId.ToString(), eSRtField.Id.ToString());
+				sink_SqlStr = string.Format("update T{0} set F{1}=? where kk=?", eSRtField.RttId.ToString(), eSRtField.Id.ToString());
 				cESParams.Clear();
 				DBHelper.SetCol(ref cESParams, "v", value, DBHelper.BaseType2DataType(eSRtField.BaseType, eSRtField.L, eSRtField.D));
 				DBHelper.SetCol(ref cESParams, "kk", stdId);
@@ -571,7 +517,7 @@ public partial class cESM : BaseDBOperator
 		{
 			cWorkItemRepo cWorkItemRepo = new cWorkItemRepo();
 			cWorkItemRepo.Connect(m_oDba);
-			cWorkItem cWorkItem = cWorkItemRepo.GetById(wiIds);
+			cWorkItem cWorkItem = cWorkItemRepo.GetOne(wiIds);
 			// wiIds is looked up as a single work item id here.
 			toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
 		}

@@ -75,9 +75,9 @@ public partial class cESM : BaseDBOperator
                 {
                     oTmpRepoe.PrepareLocalTemplate(this.yn, sKey);
 
-                    obRqs = this.aeb(sKey, iTId);
+                    obRqs = this.GetRuleQuerys(sKey, iTId);
 
-                    yq = abx(sKey);
+                    yq = GetRtTables(sKey);
 
                     sRtIds = dctToCommit[sKey];
                     // 将给出的任务信息用##@@分割，并存于sRtIds_array数组
@@ -113,7 +113,7 @@ public partial class cESM : BaseDBOperator
                             objActType = (Enum_AutoCommitType)int.Parse(srtIds_sArr[7]);
                             sWiIds = sWiId;
 
-                            aba(sKey, iUserId, iTId, false);
+                            InitLockAndHiddenInf(sKey, iUserId, iTId, false);
 
                             // 需要以任务ID获取附件文件下载路径
                             cESParams oParams = new cESParams();
@@ -169,7 +169,7 @@ public partial class cESM : BaseDBOperator
 
                             if (bExeRQ)
                             {
-                                this.aec(obRqs, sKey, sRcId, sTName, iUserId, sWiIds, oRuleAgt);
+                                this.RunQryRule(obRqs, sKey, sRcId, sTName, iUserId, sWiIds, oRuleAgt);
                             }
                             
                             try
@@ -260,7 +260,7 @@ public partial class cESM : BaseDBOperator
                     }
                 }
 
-                ade(yr);
+                PackDeletedRules(yr);
 
                 // This commits whatever the last pass left open. If it fails, the method returns
                 // false at once, before any message is sent.
@@ -342,7 +342,7 @@ public partial class cESM : BaseDBOperator
     {
         // Rows with the same RtId must come one after another. A RtId that shows up again after a
         // different one would be added to the dictionary a second time, and Dictionary.Add throws.
-        var obDT = this.yt.hag(autoCommit);
+        var obDT = this.yt.GetAutoCommitTable(autoCommit);
         Dictionary<string, string> dct意义待定 = new Dictionary<string, string>();
 
         // An empty result yields an empty dictionary, and the caller then returns true at once.
@@ -491,6 +491,111 @@ public partial class cESM : BaseDBOperator
     /// This builds the preset values of the fields as, for example, &lt;Datas&gt;&lt;Data Id="5"
     /// v="abc"/&gt;&lt;/Datas&gt;. Fields with an empty AutoCommitData are left out.
     /// </summary>
+    /// <summary>
+    /// Loads case rcId (work item wiId) into the local tables under kk for a save made here as
+    /// userId: its rows, pictures and links; the preset values autoCommitData
+    /// (GetAutoCommitDataXml: Data Id=RtfId v=value) are written over its fields, and the standard
+    /// values of stdList (abm) filled in.
+    /// </summary>
+    private cRuleQrys GetRuleQuerys(string rtId, int wftId)
+    {
+        cRuleQryRepo cRuleQryRepo = new cRuleQryRepo();
+        cRuleQryRepo.Connect(m_oConnState, "");
+        CESType_FilterRule cESType_FilterRule = new CESType_FilterRule();
+        cESType_FilterRule.rtIds = rtId;
+        cESType_FilterRule.wftId = wftId;
+        cESType_FilterRule.Op = 7.ToString();
+        cESType_FilterRule.RuleType = 0.ToString();
+        cRuleQrys cRuleQrys = cRuleQryRepo.GetAll(cESType_FilterRule);
+        if (cRuleQrys == null)
+        {
+            // A null result means the query failed. An empty set is valid and is returned as is.
+            ThrowError(cRuleQryRepo.ErrInfo);
+        }
+        return cRuleQrys;
+    }
+
+    private void RunQryRule(cRuleQrys rules, string rtIds, string passing_wiId, string saveFromName, int saveUserId, string passing_stdIds, cRuleAgent ruleAgent)
+    {
+        // A null or empty rule set leaves the agent untouched.
+        if (rules == null || rules.Count == 0)
+        {
+            return;
+        }
+        // The agent is shared across items. Resetting it before and after keeps rules and state
+        // from one item out of the next.
+        ruleAgent.Reset();
+        ruleAgent.InitForApp(rtIds, saveUserId, passing_wiId, passing_stdIds, saveFromName, null, null, true);
+        for (int i = 0; i < rules.Count; i++)
+        {
+            ruleAgent.AppendRuleObj(rules.Item(i), true);
+        }
+        cRuleQry cRuleQry = null;
+        bool stopMe = false;
+        string passingString = "";
+        int itemId = 0;
+        while (!ruleAgent.IsEmpty)
+        {
+            cRuleBase aRule = null;
+            ruleAgent.Pop(ref aRule);
+            cRuleQry = (cRuleQry)aRule;
+            // A rule with an empty condition always runs. Otherwise it runs only when its
+            // condition is true for this item.
+            if (cRuleQry.ExecConSpec.Length <= 0 || ruleAgent.AnswerIsTrue(cRuleQry.ExecConSpec, rtIds, passing_wiId, passing_stdIds, saveFromName))
+            {
+                // The same variable is passed to three ref outputs, so none of them is read
+                // afterwards.
+                ruleAgent.ApplyQry(false, ref stopMe, ref stopMe, ref passingString, ref stopMe, ref itemId, false);
+            }
+        }
+        ruleAgent.Reset();
+    }
+
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, Dictionary<int, string> vals, List<cy> stdList, bool isImport)
+    {
+        // The field values (field id -> value) go in as the autoCommit data's Id/v elements.
+        XmlDocument doc = new XmlDocument();
+        doc.AppendChild(doc.CreateElement("Datas"));
+        foreach (KeyValuePair<int, string> kv in vals)
+        {
+            XmlElement data = doc.CreateElement("Data");
+            data.SetAttribute("Id", kv.Key.ToString());
+            data.SetAttribute("v", kv.Value);
+            doc.DocumentElement.AppendChild(data);
+        }
+        aeh(kk, rtId, rcId, wiId, userId, vals.Count > 0 ? doc.OuterXml : "", stdList, isImport);
+    }
+
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null, bool isImport = false)
+    {
+        yq = GetRtTables(rtId);
+        adk(kk, rtId, rcId, wiId, isImport);
+        zj.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
+        zj.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
+        if (!string.IsNullOrEmpty(autoCommitData))
+        {
+            XmlDocument doc = new XmlDocument();
+            doc.LoadXml(autoCommitData);
+            foreach (XmlElement data in doc.DocumentElement.ChildNodes)
+            {
+                ESRtField fld = yq.FindFld(int.Parse(data.GetAttribute("Id")));
+                if (fld == null) continue;
+                ESRtTable tab = yq.ItemById(fld.RttId);
+                string table = "T" + tab.Id + (tab.Style == CESEnum_TabStyle.cross ? "_" + fld.HeadMark : "");
+                cESParams ps = new cESParams();
+                ps.SetText(0, "v", data.GetAttribute("v"));
+                ps.SetText(1, "kk", kk);
+                string sql = "update " + table + " set F" + fld.Id + "=? where kk=?";
+                if (!localDba.ExecSql(ref sql, ps)) ThrowError(localDba.errDescription);
+            }
+        }
+        if (stdList != null && stdList.Count > 0)
+        {
+            string xml = "";
+            abl(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
+        }
+    }
+
     private string GetAutoCommitDataXml(string rtId, int tId)
     {
         cWorkflowRepo obWR = new cWorkflowRepo();
@@ -612,7 +717,7 @@ public partial class cESM : BaseDBOperator
 
                 cWorkItemRepo objWIRep = new cWorkItemRepo();
                 objWIRep.Connect(objConnState);
-                cWorkItems objWIs = objWIRep.hjb();
+                cWorkItems objWIs = objWIRep.getNormalWiUnReadOrComLst();
                 if (objWIs == null)
                 {
                     SetErr(objWIRep.ErrInfo);
@@ -626,7 +731,7 @@ public partial class cESM : BaseDBOperator
 
                 cProcInstRepo objProcInstRep = new cProcInstRepo();
                 objProcInstRep.Connect(objConnState);
-                if (!objProcInstRep.haj(objWIs))
+                if (!objProcInstRep.SendDeadlineNotices(objWIs))
                 {
                     sErrInfo += "(" + objConnState.db + "," + objProcInstRep.ErrNumber.ToString() + ")" + objProcInstRep.ErrDescription + "\n";
                     continue;
@@ -755,9 +860,9 @@ public partial class cESM : BaseDBOperator
                 CLDBCommon.IDBAccessor objDBA = DBHelper.CreateDba(objConnState, "");
                 cTmpRepo objTmpRepo = new cTmpRepo();
                 objTmpRepo.JoinTrans(objDBA);
-                objTmpRepo.bdy();
-                objTmpRepo.bdz();
-                objTmpRepo.bea();
+                objTmpRepo.LockViewsDependDate();
+                objTmpRepo.LockDeleteViewsDependDate();
+                objTmpRepo.HideViewsDependDate();
                 objDBA.CommitTrans();
             }
             catch (Exception ex)
@@ -784,7 +889,7 @@ public partial class cESM : BaseDBOperator
     {
         ESTmpNoticeRepo objTmpNoticeRepo = new ESTmpNoticeRepo();
         objTmpNoticeRepo.Connect(this.st, "", "");
-        if (!objTmpNoticeRepo.dbn())
+        if (!objTmpNoticeRepo._RenewTodayTmpNoticesInOtherDb())
         {
             SetErr(objTmpNoticeRepo.ErrInfo);
             return false;
@@ -955,7 +1060,7 @@ public partial class cESM : BaseDBOperator
             {
                 cWorkItemRepo objWIR = new cWorkItemRepo();
                 objWIR.JoinTrans(this);
-                objWIR.hiv(wiIds, ignoreSesId);
+                objWIR.deleteWis(wiIds, ignoreSesId);
             }
             // Reserved automatic ids are freed only when session checks are ignored. They are
             // freed under the current session id.
@@ -1089,7 +1194,7 @@ public partial class cESM : BaseDBOperator
                 {
                     if (i > 0) sfparam += ",";
                     sfparam += "?";
-                    DBHelper.SetColObject(ref ps, "v" + i.ToString(), args[i]);
+                    DBHelper.SetColObject(ref ps, "v" + i.ToString(), args[i], args[i] is int ? ESDataTypes.esInt : args[i] is double || args[i] is decimal ? ESDataTypes.esNumeric : args[i] is DateTime ? ESDataTypes.esDateTime : ESDataTypes.esString);
                 }
             }
             sfparam = "(" + sfparam + ")";

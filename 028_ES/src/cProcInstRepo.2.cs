@@ -49,8 +49,8 @@ public partial class cProcInstRepo : BOSet1
         sub.SetFldValue("CheckoutByName", opUser.UserName, row);
         sub.SetFldValue("CheckoutBySesId", m_oConnState.loginInfo.sesId, row);
         sub.SetFldValue("State1", (int)CESEnum_wiState1.wiState_Normal, row);
-        sub.SetFldValue("IsFirst", (int)CESEnum_BoolState.CESEnum_BoolState_True, row);
-        sub.SetFldValue("AutoCommit", (int)CESEnum_BoolState.CESEnum_BoolState_False, row);
+        sub.SetFldValue("IsFirst", 1, row);
+        sub.SetFldValue("AutoCommit", 0, row);
 
         sub = SubTable("ES_WiTodo");
         sub.SetFldValue("WiId", pWiId, row);
@@ -67,7 +67,7 @@ public partial class cProcInstRepo : BOSet1
             wfs.Connect(m_oDba2Local);
             // wftId is an input as well as an output: it helps select the task and is then
             // overwritten with the task found.
-            cWfTask task = wfs.hfy(rtId, wftId);
+            cWfTask task = wfs.GetWfTask(rtId, wftId);
             wftId = task.TId;
             wftName = task.TName;
 
@@ -247,7 +247,7 @@ public partial class cProcInstRepo : BOSet1
 
             cWorkItemRepo repo = new cWorkItemRepo();
             repo.Connect(m_oConnState, "", "");
-            if (!repo.hht(rtId, ref stateSpec, ref startWiId, showSelf0))
+            if (!repo.getSchedule(rtId, ref stateSpec, ref startWiId, showSelf0))
             {
                 ThrowError(repo.ErrInfo);
             }
@@ -296,7 +296,7 @@ public partial class cProcInstRepo : BOSet1
     {
         cWorkItemRepo repo = new cWorkItemRepo();
         repo.Connect(st, "", "");
-        string wis = repo.hjd(rtId);
+        string wis = repo.getPiHisWi(rtId);
         if (string.IsNullOrEmpty(wis))
         {
             return;
@@ -307,7 +307,7 @@ public partial class cProcInstRepo : BOSet1
         cWfLinks links = new cWfLinks();
         cWorkflowRepo wfs = new cWorkflowRepo();
         wfs.Connect(st, "", "");
-        wfs.hgq(ref tasks, ref links, pPId);
+        wfs.GetTasksAndLinks(ref tasks, ref links, pPId);
         // The order matters. Transfer and in-task links are joined first, then template links are
         // added, and RemoveEventTasks comes last because it reads the completed Prev/Next lists.
         LinkTransTasks(ref tasks);
@@ -680,7 +680,7 @@ public partial class cProcInstRepo : BOSet1
         // given.
         if (pBOs.Count == 0)
         {
-            gxd.hhx(wiId, ref pBOs);
+            gxd.getNextWis(wiId, ref pBOs);
         }
 
         foreach (cWorkItem bo in pBOs)
@@ -702,7 +702,7 @@ public partial class cProcInstRepo : BOSet1
     internal bool HasDoneWorkItem(string wiId)
     {
         cWorkItems bos = new cWorkItems();
-        gxd.hhx(wiId, ref bos);
+        gxd.getNextWis(wiId, ref bos);
         foreach (cWorkItem bo in bos)
         {
             // Only other items count, and those with hom set are ignored. One completed or saved
@@ -725,19 +725,19 @@ public partial class cProcInstRepo : BOSet1
     private void UndoRelated(string wiId, ref cWorkItems pBOs, ref string pFinExecWis, ref string pFinExecRcs)
     {
         // Re-entry guard: an item already listed in pFinExecWis is skipped, which also stops
-        // endless recursion when hgv lists refer back to each other.
+        // endless recursion when nextWi lists refer back to each other.
         if (Pubfunc.f_itemExists(wiId, pFinExecWis, ","))
         {
             return;
         }
-        // pBOs must contain wiId, and every id in its hgv list, for Item to find them.
+        // pBOs must contain wiId, and every id in its nextWi list, for Item to find them.
         cWorkItem bo = pBOs.Item(wiId);
         string realBackWis = "";
         string[] realInWis = null;
         cWorkItem bo1 = null;
-        if (!string.IsNullOrEmpty(bo.hgv))
+        if (!string.IsNullOrEmpty(bo.nextWi))
         {
-            string[] arrInIds = bo.hgv.Split(',');
+            string[] arrInIds = bo.nextWi.Split(',');
             for (int i = 0; i < arrInIds.Length; i++)
             {
                 bo1 = pBOs.Item(arrInIds[i]);
@@ -765,15 +765,15 @@ public partial class cProcInstRepo : BOSet1
             }
         }
         // When hon is set the item is saved rather than deleted. Read-only items that list it in
-        // hgv and are complete drop back to Wait.
+        // nextWi and are complete drop back to Wait.
         if (bo.hon)
         {
-            gxd.hif(bo);
+            gxd.deleteVirtualWi(bo);
             foreach (cWorkItem bo2 in pBOs)
             {
                 if (!bo2.hom && bo2.IfReadOnly)
                 {
-                    if (Pubfunc.f_itemExists(wiId, bo2.hgv, ",") && bo2.State == CESEnum_wiState.wiState_Com)
+                    if (Pubfunc.f_itemExists(wiId, bo2.nextWi, ",") && bo2.State == CESEnum_wiState.wiState_Com)
                     {
                         bo2.State = CESEnum_wiState.wiState_Wait;
                     }
@@ -784,13 +784,13 @@ public partial class cProcInstRepo : BOSet1
         {
             //处理流程图中的节点被删除
             string msg = "";
-            // CanDelete is checked before any row is removed, so a refusal throws before gxd.hih
+            // CanDelete is checked before any row is removed, so a refusal throws before gxd.deleteWorkItem
             // changes anything.
             if (!CanDelete(bo, pBOs, ref msg)) //判定该节点是否可删除
             {
                 ThrowError(msg);
             }
-            if (!gxd.hih(bo, ref pFinExecWis)) //删除节点关联表中的记录并修改关联节点状态
+            if (!gxd.deleteWorkItem(bo, ref pFinExecWis)) //删除节点关联表中的记录并修改关联节点状态
             {
                 ThrowError(gxd.ErrInfo);
             }
@@ -801,15 +801,15 @@ public partial class cProcInstRepo : BOSet1
                 for (int i = 0; i < realInWis.Length; i++)
                 {
                     bo1 = pBOs.Item(realInWis[i]);
-                    Pubfunc.f_removeItemFromList(wiId, ref bo1.hgu, ",");
-                    gxd.hif(bo1);
+                    Pubfunc.f_removeItemFromList(wiId, ref bo1.prevWi, ",");
+                    gxd.deleteVirtualWi(bo1);
                 }
             }
             foreach (cWorkItem bo2 in pBOs)
             {
                 if (bo2.hom || !bo2.hom && bo2.IfReadOnly)
                 {
-                    if (Pubfunc.f_itemExists(wiId, bo2.hgv, ",") && bo2.State == CESEnum_wiState.wiState_Com)
+                    if (Pubfunc.f_itemExists(wiId, bo2.nextWi, ",") && bo2.State == CESEnum_wiState.wiState_Com)
                     {
                         bo2.State = CESEnum_wiState.wiState_Wait;
                     }
@@ -823,11 +823,11 @@ public partial class cProcInstRepo : BOSet1
                 Pubfunc.f_appItemToList(bo.RcId, ref pFinExecRcs, ",");
             }
             // The item leaves pBOs only after all its references have been processed. Its id is
-            // then removed from every remaining hgv list so later passes no longer see it.
+            // then removed from every remaining nextWi list so later passes no longer see it.
             pBOs.Remove(wiId);
             foreach (cWorkItem bo2 in pBOs)
             {
-                Pubfunc.f_removeItemFromList(wiId, ref bo2.hgv, ",");
+                Pubfunc.f_removeItemFromList(wiId, ref bo2.nextWi, ",");
             }
         }
 
@@ -838,16 +838,16 @@ public partial class cProcInstRepo : BOSet1
      */
     private bool CanDelete(cWorkItem pWorkItem, cWorkItems pWorkItems, ref string pErrDesc)
     {
-        // Items with hon set may only go once every related item listed in hgu that is present in
+        // Items with hon set may only go once every related item listed in prevWi that is present in
         // pWorkItems has reached Com. Ids that are absent are ignored.
         if (pWorkItem.hon)
         {
-            if (string.IsNullOrEmpty(pWorkItem.hgu))
+            if (string.IsNullOrEmpty(pWorkItem.prevWi))
             {
                 return true;
             }
 
-            string[] arrRelIds = pWorkItem.hgu.Split(',');
+            string[] arrRelIds = pWorkItem.prevWi.Split(',');
             cWorkItem bo = null;
             for (int i = 0; i < arrRelIds.Length; i++)
             {
@@ -905,7 +905,7 @@ public partial class cProcInstRepo : BOSet1
             List<string> arrWis = new List<string>(); // 要删除的节点
             foreach (cWorkItem bo in pBOs)
             {
-                if (Pubfunc.f_itemExists(pWorkItem.WiId, bo.hgu, ","))
+                if (Pubfunc.f_itemExists(pWorkItem.WiId, bo.prevWi, ","))
                 {
                     arrWis.Add(bo.WiId);
                 }
@@ -941,17 +941,17 @@ public partial class cProcInstRepo : BOSet1
 
             // 把要删除的节点从引用表中删除
 
-            gxd.hig(pWorkItem.PiId);
+            gxd.deleteUnusedVCharRoutItem(pWorkItem.PiId);
             // The First value decides which cleanup applies: 0 takes the gyi/gyj/gym path, any
             // other value takes the gyn/gyo path.
             if (pWorkItem.First == 0)
             {
                 gyi(pWorkItem);
             }
-            gxd.hii(pWorkItem, ref pBOs, pDelFromQry);
+            gxd.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
 
-            // Items collected in realBackWis still list pWorkItem in hgu. The id is stripped from
-            // each of them here, and each is then saved through hif.
+            // Items collected in realBackWis still list pWorkItem in prevWi. The id is stripped from
+            // each of them here, and each is then saved through deleteVirtualWi.
             if (!string.IsNullOrEmpty(realBackWis))
             {
                 string[] arrRealBackWis = realBackWis.Split(',');
@@ -959,8 +959,8 @@ public partial class cProcInstRepo : BOSet1
                 for (int i = 0; i < arrRealBackWis.Length; i++)
                 {
                     backWi1 = pBOs.Item(arrRealBackWis[i]);
-                    Pubfunc.f_removeItemFromList(pWorkItem.WiId, ref backWi1.hgu, ",");
-                    gxd.hif(backWi1);
+                    Pubfunc.f_removeItemFromList(pWorkItem.WiId, ref backWi1.prevWi, ",");
+                    gxd.deleteVirtualWi(backWi1);
                 }
             }
 

@@ -20,7 +20,7 @@ public partial class cProcInstRepo : BOSet1
         wfRepo.Connect(m_oDba);
         // The task's cleared field ids, as a comma list, are applied both to the copy into the
         // final tables and to the case record.
-        string clearFieldIds = wfRepo.hgc(workItem.TId);
+        string clearFieldIds = wfRepo.GetClearFldIds(workItem.TId);
         string dataWiId = "";
         {
             cRepCaseRepo rcRepo;
@@ -178,7 +178,7 @@ public partial class cProcInstRepo : BOSet1
         ESRtTables rtTables = gyk(rtId);
         cWorkflowRepo wfRepo = new cWorkflowRepo();
         wfRepo.Connect(m_oDba);
-        string clearFieldIds = wfRepo.hgc(taskId);
+        string clearFieldIds = wfRepo.GetClearFldIds(taskId);
         if (string.IsNullOrEmpty(clearFieldIds))
             return;
         string setList, sql;
@@ -510,7 +510,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             recolorWiId = "";
             return true;
         }
-        gxd.hhx(prevWiId, ref workItems);
+        gxd.getNextWis(prevWiId, ref workItems);
         //使自己和NextWiIdList变为newWi，prevWiIdList不变成newWi（因为要跳到已经done的PrevWi）
         if (workItems.ContainsKey(curWiId))
         {
@@ -551,7 +551,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 }
             }
         }
-        bool needRecolor = gyd(prevWiId, ref workItems);
+        bool needRecolor = CanUndo(prevWiId, ref workItems);
         //需要重新着色
         if (needRecolor)
         {
@@ -621,10 +621,10 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 curWiId = branchPrevWiId;
             }
         }
-        // Every branch item found is rebuilt through hhx and set back to wait.
+        // Every branch item found is rebuilt through getNextWis and set back to wait.
         foreach (string switchedWiId in switchedWiIds)
         {
-            gxd.hhx(switchedWiId, ref workItems);
+            gxd.getNextWis(switchedWiId, ref workItems);
             if (workItems.ContainsKey(switchedWiId))
             {
                 workItems.Item(switchedWiId).State = CESEnum_wiState.wiState_Wait;
@@ -702,7 +702,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
     private bool gyw(string wiId, string arg, ref string result)
     {
-        gxd.hib(wiId);
+        gxd.getWorkItem(wiId);
         return false;
     }
 
@@ -711,13 +711,13 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
     internal void gyx(CESType_Operator oper, string rcId, string anchorTaskType, string wiId, ref bool reserved, ref bool committed, ref string prompt, ref string message, ref string newWiIds, bool stopAfterCommit = false, string remark ="", Enum_AutoCommitType autoCommitType = Enum_AutoCommitType.None, bool reserved1 = false, bool reserved2 = false, string presetFillerList = "", string autoPiId = "", int autoTaskId = 0, string autoRtId = "")
     {
-        haf();
+        ResetNoticeBuffer();
         cWorkItem w = null;
         // Without autoPiId, the work item is loaded. Otherwise an automatic item is built in
         // memory at the OnStartProc state with First = 2.
         if (string.IsNullOrEmpty(autoPiId))
         {
-            w = gxd.hib(wiId);
+            w = gxd.getWorkItem(wiId);
         }
         else //auto wi
         {
@@ -731,7 +731,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             w.First = 2;
             w.WiType = CESEnum_wiType.NormalWi;
         }
-        gxd.hin(wiId, oper, stopAfterCommit, autoCommitType, w.First, remark);
+        gxd.setWiCompleted(wiId, oper, stopAfterCommit, autoCommitType, w.First, remark);
         if (stopAfterCommit)
         {
             //处理自动流程任务的人员信息
@@ -740,7 +740,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 cWorkflowRepo wfRepo = new cWorkflowRepo();
                 wfRepo.Connect(st);
                 cWfTask tsk = wfRepo.GetOneTask(autoTaskId);
-                w.hgy = oper.UserId.ToString();
+                w.toId = oper.UserId.ToString();
                 w.CreByName = oper.UserName;
 
                 w.TName = tsk.TName;
@@ -754,8 +754,8 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             wfRepo.Connect(st);
             cWfTask task = wfRepo.GetOneTask(autoTaskId);
             //注册传入参数
-            had(oper, task, w, anchorTaskType, remark);
-            committed = gxd.hjc(w, oper.UserId);
+            SendDoneNotice(oper, task, w, anchorTaskType, remark);
+            committed = gxd.ExistsComedInSameStageWi(w, oper.UserId);
             string rtId = w.RtId;
             string piId = w.PiId;
             string nextTaskIds = "";
@@ -763,7 +763,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             if (w.WiType == CESEnum_wiType.MultiFillWi)
             {
                 string nextWiId_forMulti = "";
-                bool gems_out = gxd.him(wiId, oper, ref nextWiId_forMulti, ref nextTaskIds, ref currWf, rcId, anchorTaskType);
+                bool gems_out = gxd.completeVirtualWi(wiId, oper, ref nextWiId_forMulti, ref nextTaskIds, ref currWf, rcId, anchorTaskType);
                 if (!gems_out)
                     return;
                 wiId = nextWiId_forMulti;
@@ -777,11 +777,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 gza(piId, 1);
                 if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                    prompt = haa(w, gxo.hav, gxo.hay);
+                    prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
                 return;
             }
-            // A read-only parallel item stops here whenever hio reports true for these next tasks.
-            if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && gxd.hio(rcId, nextTaskIds))
+            // A read-only parallel item stops here whenever existsWiOfTasks reports true for these next tasks.
+            if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && gxd.existsWiOfTasks(rcId, nextTaskIds))
                 return;
             Dictionary<int, string> presetFillers = new Dictionary<int, string>();
             string[] parts = null;
@@ -817,11 +817,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                     if (presetFillers.ContainsKey(nextTaskId))
                         fillers = presetFillers[nextTaskId];
                     else
-                        gzc(oper, anchorTaskType, nextTask, piId, ref fillers);
+                        _GetTaskUsers(oper, anchorTaskType, nextTask, piId, ref fillers);
                 }
                 // After the first parallel start task, later branches are created with the last
                 // argument set to true.
-                newWiId = gzb(oper, rcId, wiId, piId, nextTaskId, currWf, anchorTaskType, fillers, remark, null, !isFirstBranch);
+                newWiId = createWorkItem4Task(oper, rcId, wiId, piId, nextTaskId, currWf, anchorTaskType, fillers, remark, null, !isFirstBranch);
                 Pubfunc.f_appItemToList(newWiId, ref newWiIds, ",");
                 gyy(wiId, nextTaskId);
                 if (nextTask.TType == CESEnum_wfTaskType.startTask || nextTask.TType == 0)
@@ -831,8 +831,8 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 }
             }
             if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                prompt = haa(w, gxo.hav, gxo.hay);
-            message = gxo.hax;
+                prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
+            message = gxo.Text4;
         }
     }
 
@@ -870,7 +870,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     {
         cWorkflowRepo wfRp = new cWorkflowRepo();
         wfRp.Connect(m_oDba2Local);
-        nextWf = wfRp.hgb(a_rtId, a_curTaskId);
+        nextWf = wfRp.getTaskNextWf(a_rtId, a_curTaskId);
         if (nextWf == null)
             ThrowError(wfRp.ErrInfo);
         nextTaskIds = gyz(anchorTaskType, a_rtId, a_curRcId, a_curTaskId, nextWf, isAuto);
@@ -898,7 +898,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 nextTask = nextWf.Tasks.ItemById(wfLink.TTId);
                 //如果要求自动流转且下一个任务仍是个自动任务
-                if (isAuto && nextTask.Auth.AuthType == CESEnum_wfTaskAuthType.auto)
+                if (isAuto && nextTask.Auth.AuthType == CESEnum_wfAuthType.InAuthScopes)
                     continue;
                 // A link without an expression always qualifies. Otherwise the rule agent decides,
                 // using the template, case and anchor type.

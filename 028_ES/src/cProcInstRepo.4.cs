@@ -59,9 +59,9 @@ public partial class cProcInstRepo : BOSet1
                 if (string.IsNullOrEmpty(coStrInt) && cwt.TType == CESEnum_wfTaskType.startTask)
                 {
                     // A startTask with no resolved handler falls back to the ComBy of the work
-                    // item found by hic. If there is none, it falls back to the logged-in user, so
+                    // item found by getOne. If there is none, it falls back to the logged-in user, so
                     // a start task never lacks a handler.
-                    cWorkItem tiWi = gxd.hic(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
+                    cWorkItem tiWi = gxd.getOne(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
                     if (tiWi != null && tiWi.ComBy != 0)
                     {
                         coStrInt = tiWi.ComBy.ToString();
@@ -83,9 +83,9 @@ public partial class cProcInstRepo : BOSet1
         // Without a deadline limit, both dates stay DateTime.MinValue.
         DateTime dtDl = new DateTime();
         DateTime dtTl = new DateTime();
-        if (cwt.DLType.IfDeadLine != CESEnum_SelectionType.noLimit)
+        if (cwt.DLType.IfDeadLine != CESEnum_wfdlType.noDeadline)
         {
-            hae(cwt, ref dtDl, ref dtTl, val);
+            CalcDeadline(cwt, ref dtDl, ref dtTl, val);
 
         }
 
@@ -101,19 +101,19 @@ public partial class cProcInstRepo : BOSet1
                     createdWiId = createWorkItemExclusive(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl);
                     break;
                 case CESEnum_wftaskCoManner.parallel:
-                    createdWiId = gzo(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl, ifParallel);
+                    createdWiId = _CreateWis(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl, ifParallel);
                     break;
                 case CESEnum_wftaskCoManner.MultiFill:
-                    createdWiId = gzr(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl);
+                    createdWiId = createWorkItemExclusive(cwt, oper, coStrInt, piId, defId, curWiId, val, tm, dtDl, dtTl);
                     break;
             }
 
             //待办任务、待办Coms返回参数
-            Pubfunc.f_appItemToList(cwt.TName, ref gxo.hav, ",", false);
+            Pubfunc.f_appItemToList(cwt.TName, ref gxo.Text1, ",", false);
             // The same handler string is appended with "," and with "|", so the second list can
             // keep one group per task.
-            Pubfunc.f_appItemToList(coStrInt, ref gxo.haw, ",", false);
-            Pubfunc.f_appItemToList(coStrInt, ref gxo.hay, "|", false);
+            Pubfunc.f_appItemToList(coStrInt, ref gxo.Text2, ",", false);
+            Pubfunc.f_appItemToList(coStrInt, ref gxo.Text3, "|", false);
 
             return createdWiId;
         }
@@ -122,8 +122,8 @@ public partial class cProcInstRepo : BOSet1
         {
             string taskIds = "";
             cWorkflow subWfDef = null;
-            string subPiDefKeyCur = gzs(cwt, oper, piId, defId, ref taskIds, ref subWfDef, curWiId, val, tm, curTask);
-            // An empty key from gzs means no sub-flow is started.
+            string subPiDefKeyCur = _CreateWiForJoint(cwt, oper, piId, defId, ref taskIds, ref subWfDef, curWiId, val, tm, curTask);
+            // An empty key from _CreateWiForJoint means no sub-flow is started.
             if (string.IsNullOrEmpty(subPiDefKeyCur))
             {
                 return "";
@@ -165,7 +165,7 @@ public partial class cProcInstRepo : BOSet1
         {
             cTmpRepo ctr = new cTmpRepo(m_oConnState, "", "");
             ctr.PrepareLocalTemplate(gxj, cwt.RtIdNew);
-            createdWiId = gzw(cwt, oper, coStrInt, piId, defId, curWiId, val, tm);
+            createdWiId = OprEvtNewWis(cwt, oper, coStrInt, piId, defId, curWiId, val, tm);
         }
 
         return createdWiId;
@@ -191,7 +191,7 @@ public partial class cProcInstRepo : BOSet1
 
         string coStrInt = "";
         _GetTaskUsers(oper, "", wft, "", ref coStrInt
-            , new cProcInstRepo.fq { haz = starterId, hba = coms, hbb = val });
+            , new IdTextItem { Id = starterId, Text1 = coms, Text2 = val });
 
         // No handler is an acceptable result here and yields "".
         if (string.IsNullOrEmpty(coStrInt)) return "";//允许无办理人
@@ -199,7 +199,7 @@ public partial class cProcInstRepo : BOSet1
         string coStrBack = "";
         ESUserRepo ur = new ESUserRepo();
         ur.JoinTrans(this);
-        ESUsers eu = ur.GetList("", 0, -1, "", false, coStrInt);
+        ESUsers eu = ur.GetUserInfos(coStrInt);
         foreach (ESUser un in eu)
         {
             coStrBack += un.Name + ",";
@@ -221,7 +221,7 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="taskUsers">办理人</param>
     /// <param name="xQ"></param>
     /// <returns></returns>
-    internal string _GetTaskUsers(CESType_Operator oper, string val, cWfTask task, string piId, ref string taskUsers, cProcInstRepo.fq xQ = null)
+    internal string _GetTaskUsers(CESType_Operator oper, string val, cWfTask task, string piId, ref string taskUsers, IdTextItem xQ = null)
     {
         // The resolved handlers are returned only through taskUsers; the return value is always
         // "".
@@ -244,7 +244,7 @@ public partial class cProcInstRepo : BOSet1
         bool ifSender = false, ifSInit = false, ifSCom = false;
 
 
-        task.Auth.hbx(ref ifSender, ref ifSInit, ref ifSCom);
+        task.Auth.isInHasCreator(ref ifSender, ref ifSInit, ref ifSCom);
 
         BOTable sftt = null;
         int rolingId = 0, rolingDeptId = 0, rolingOrgId = 0;
@@ -278,14 +278,14 @@ public partial class cProcInstRepo : BOSet1
             if (xQ != null)
             {
                 sftt = SubTable("ES_v_WiUserInfo");
-                sftt.SetFilter("UserId", xQ.haz);
+                sftt.SetFilter("UserId", xQ.Id);
                 if (!sftt.GetOne("DeptId,OrgId"))
                 {
                     ThrowError(sftt.ErrInfo);
                 }
                 if (sftt.RecordNum > 0)
                 {
-                    rolingId = xQ.haz;
+                    rolingId = xQ.Id;
                     rolingDeptId = sftt.GetFldValue<int>("DeptId");
                     rolingOrgId = sftt.GetFldValue<int>("OrgId");
                 }
@@ -338,8 +338,8 @@ public partial class cProcInstRepo : BOSet1
                         if (xQ == null)
                         {
                             ESRtTableRepo err = new ESRtTableRepo();
-                            ESDictionary formDetailData = new ESDictionary(StringComparer.OrdinalIgnoreCase);
-                            err.ctt(task.RtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
+                            Dictionary<string, object> formDetailData = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+                            err.GetExcelScriptData_(task.RtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
                             if (formDetailData.Count > 0)
                             {
                                 foreach (object rtValue in formDetailData.Values)
@@ -354,7 +354,7 @@ public partial class cProcInstRepo : BOSet1
                         else
                         {
                             // In a test run the raw val string supplies the org values.
-                            orgVals = xQ.hbb;
+                            orgVals = xQ.Text2;
                         }
 
                         BOTable deptOrg = new BOTable();
@@ -433,7 +433,7 @@ public partial class cProcInstRepo : BOSet1
                     _GetActorUsers(scope, rolingId, commerId, ref taskUsers, piId, xQ);
                     break;
                 case CESEnum_wfScopeType.byField://根据表单某字段确定办理人
-                    _GetFieldUsers(scope, val, task.RtId, ref taskUsers, xQ != null ? xQ.hbb : null);
+                    _GetFieldUsers(scope, val, task.RtId, ref taskUsers, xQ != null ? xQ.Text2 : null);
                     break;
                 case CESEnum_wfScopeType.User://指定用户
                     Pubfunc.f_mergeSet(scope.UserIds, ref taskUsers, ',');
@@ -464,7 +464,7 @@ public partial class cProcInstRepo : BOSet1
         }
 
         if (!string.IsNullOrEmpty(taskUsers))
-            taskUsers = hac(taskUsers);
+            taskUsers = FilterActiveUserIds(taskUsers);
         return "";
     }
 
@@ -603,7 +603,7 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="coSectStr"></param>
     /// <param name="piId"></param>
     /// <param name="xQ"></param>
-    private void _GetActorUsers(CESType_wftAuthScope scope, int starterId, int senderId, ref string coSectStr, string piId, cProcInstRepo.fq xQ = null)
+    private void _GetActorUsers(CESType_wftAuthScope scope, int starterId, int senderId, ref string coSectStr, string piId, IdTextItem xQ = null)
     {
         if (scope.ScopeType != CESEnum_wfScopeType.Actor)
         {
@@ -633,7 +633,7 @@ public partial class cProcInstRepo : BOSet1
         }
 
         // AllActor collects every user who completed a work item of this instance, plus the
-        // sender. In a test run it takes xQ.hba, which TestTaskUser builds from coms plus the
+        // sender. In a test run it takes xQ.Text1, which TestTaskUser builds from coms plus the
         // starter and the sender.
         if (sendAndInit)
         {
@@ -651,7 +651,7 @@ public partial class cProcInstRepo : BOSet1
             }
             else
             {
-                rScope = xQ.hba;
+                rScope = xQ.Text1;
             }
         }
 
@@ -670,16 +670,16 @@ public partial class cProcInstRepo : BOSet1
                     Pubfunc.f_mergeSet(rScope, ref coSectStr, ',');
                     break;
                 case 1://关联上级
-                    result = eu.efa(rScope);
+                    result = eu.GetHighLevels(rScope);
                     Pubfunc.f_mergeSet(result, ref coSectStr, ',');
                     break;
                 case 2://关联同级
-                    result = eu.eez(rScope);
+                    result = eu.GetSubNodes(rScope);
                     Pubfunc.f_mergeSet(result, ref coSectStr, ',');
                     break;
                 case 3:
                     // This case writes into coSectStr itself instead of merging a returned list.
-                    eu.eey(rScope, ref coSectStr);
+                    eu.CheckHighLevel(rScope, ref coSectStr);
                     break;
                 default:
                     break;
@@ -707,8 +707,8 @@ public partial class cProcInstRepo : BOSet1
         if (fieldVal == null)
         {
             ESRtTableRepo err = new ESRtTableRepo();
-            ESDictionary formDetailData = new ESDictionary(StringComparer.OrdinalIgnoreCase);
-            err.ctt(rtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
+            Dictionary<string, object> formDetailData = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+            err.GetExcelScriptData_(rtId, scope.RtfIds, val, ref formDetailData, false, m_oDba2Local);
             // With no form data the handler list is left untouched.
             if (formDetailData.Count == 0)
             {
@@ -849,7 +849,7 @@ public partial class cProcInstRepo : BOSet1
 
         // One work item id covers all handlers in coStr.
         string wiid = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdWiId, 1);
-        cWorkItem wi = gzn(oper, curTask, wiid, wiPiId, curWiId, defId, coStr, dl, tl, tm, false, "", false);
+        cWorkItem wi = _CreateWi(oper, curTask, wiid, wiPiId, curWiId, defId, coStr, dl, tl, tm, false, "", false);
 
         if (curTask.IfSendSms
              || curTask.IfSendEmail//构造邮件
@@ -857,12 +857,12 @@ public partial class cProcInstRepo : BOSet1
              || curTask.IfSendWxAndDing
              )
         {
-            // Notices receive wi by ref before it is passed to gxd.hip, so any change made while
-            // building them is in what hip receives.
+            // Notices receive wi by ref before it is passed to gxd.addWi, so any change made while
+            // building them is in what addWi receives.
             _CreateWi_Notice(oper, curTask, ref wi, val, tm, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
 
         }
-        gxd.hip(wi);
+        gxd.addWi(wi);
 
         return wiid;
 

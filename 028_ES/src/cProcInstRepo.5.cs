@@ -18,20 +18,20 @@ public partial class cProcInstRepo : BOSet1
         
         // 工作项生成时，还要发通知
         ESUsers rus = users;
-        // With no preloaded user set, the handlers named in wi.hgy are loaded from the database
+        // With no preloaded user set, the handlers named in wi.toId are loaded from the database
         // and a null result is raised as an error; otherwise handlers are picked from the given
         // set by id and ids not in it are skipped.
         if (users == null)
         {
             ESUserRepo rep1 = new ESUserRepo();
             rep1.Connect(m_oDba);
-            rus = rep1.efb(wi.hgy);
+            rus = rep1.GetUserInfos(wi.toId);
             if (rus == null)
                 ThrowError(rep1.ErrInfo);
         }
         else
         {
-            int[] uids = Pubfunc.ToIntArray(wi.hgy, ',');
+            int[] uids = Pubfunc.ToIntArray(wi.toId, ',');
             ESUser ru = null;
             foreach (int i in uids)
             {
@@ -67,15 +67,15 @@ public partial class cProcInstRepo : BOSet1
                 wft.TName, null,null, true);
         }
 
-        ra1.vs.Clear();
-        ra1.vs.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
+        ra1.ajo.Clear();
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
         // #28775 限至
-        ra1.vs.Add(RulePubFunc.cst_SysVar_DlDate, wi.DlDate > new System.DateTime(1900, 1, 1) ? wi.DlDate.ToString() : GetErrMsg(35543, new string[0]));
-        ra1.vs.Add(RulePubFunc.cst_SysVar_userTodo, rusNames);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_ComBy, opUser.UserName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_DlDate, wi.DlDate > new System.DateTime(1900, 1, 1) ? wi.DlDate.ToString() : GetErrMsg(35543, new string[0]));
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_userTodo, rusNames);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_ComBy, opUser.UserName);
         string smTxt;
         string smTxt1;
         string ntTxt;
@@ -139,7 +139,7 @@ public partial class cProcInstRepo : BOSet1
             _CreateWiImq(wi, rus, op);
             // When deadline reminders are on, a second queue entry is added whose send time is the
             // item's remind time, not now.
-            if (wft.DLType.IfRemind != CESEnum_flagWfTaskDL.flagNone)
+            if (wft.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
             {
                 _CreateWiImq(wi, rus, CESEnum_ImQSourceType.wfDeadLine);
             }
@@ -147,12 +147,12 @@ public partial class cProcInstRepo : BOSet1
 
         // Besides the flag and template, this channel also needs the check on the right of the
         // condition to pass.
-        if (wft.IfSendWxAndDing && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.wxAndding) && 这里调用是否存在访问阿里RTX的DLL())
+        if (wft.IfSendWxAndDing && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.wxAndding) && HasImApp())
         {
             wft.Notices.hcf(CESEnum_wftNoticeType.wxAndding, ref smTxt, ref smTxt1);
             wi.RemindText = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35558, wft.TName));
             _CreateWiWxAndDing(wi, rus, op);
-            if (wft.DLType.IfRemind != CESEnum_flagWfTaskDL.flagNone)
+            if (wft.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
             {
                 _CreateWiWxAndDing(wi, rus, CESEnum_ImQSourceType.wfDeadLine);
             }
@@ -213,12 +213,12 @@ public partial class cProcInstRepo : BOSet1
         {
             // f_mergeSet builds a union of the ids, so a handler shared by several items is looked
             // up once.
-            Pubfunc.f_mergeSet(wix.hgy, ref sids, ',');
+            Pubfunc.f_mergeSet(wix.toId, ref sids, ',');
         }
 
         ESUserRepo rep1 = new ESUserRepo();
         rep1.Connect(m_oDba);
-        ESUsers rus = rep1.efb(sids);
+        ESUsers rus = rep1.GetUserInfos(sids);
         if (rus == null)
             ThrowError(rep1.ErrInfo);
         if (rus.Count == 0)
@@ -227,19 +227,19 @@ public partial class cProcInstRepo : BOSet1
         cRuleAgent ra1 = new cRuleAgent();
         ra1.Connect(m_oConnState, "", m_sLocalDbKey);
         ra1.InitForApp(wft.RtId, opUser.UserId, rcid, kk, wft.TName, null, null, true);
-        ra1.vs.Clear();
-        ra1.vs.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_CreBy, createName);
-        ra1.vs.Add(RulePubFunc.cst_SysVar_DlDate, dlDate > new System.DateTime(1900, 1, 1) ? dlDate.ToString() : GetErrMsg(35543, new string[0]));
-        ra1.vs.Add(RulePubFunc.cst_SysVar_userTodo, "");
+        ra1.ajo.Clear();
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_CreBy, createName);
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_DlDate, dlDate > new System.DateTime(1900, 1, 1) ? dlDate.ToString() : GetErrMsg(35543, new string[0]));
+        ra1.ajo.Add(RulePubFunc.cst_SysVar_userTodo, "");
         // 发邮件需要 逐个
         cWorkItem wi1 = null;
         for (int j = 0; j < wis.Count; j++)
         {
             wi1 = wis.Item(j);
-            ra1.vs[RulePubFunc.cst_SysVar_userTodo] = wi1.hgy;
+            ra1.ajo[RulePubFunc.cst_SysVar_userTodo] = wi1.toId;
             // users is passed as null, so every item reloads its own handlers from the database.
             _CreateWi_Notice(opUser, wft, ref wi1, kk, rcDesc, ra1, null);
         }
@@ -273,7 +273,7 @@ public partial class cProcInstRepo : BOSet1
                     bot1.SetFldValue("UserId", u1.Id, rowId);
                     bot1.SetFldValue("UserName", u1.Name, rowId);
                     bot1.SetFldValue("Pri", (int)CESEnum_flagNotice.flagSmsWi, rowId);
-                    bot1.SetFldValue("state", (int)CESEnum_smqState.smSending, rowId);
+                    bot1.SetFldValue("state", (int)CESEnum_SmState.smwait, rowId);
                     rowId++;
                 }
             }
@@ -363,9 +363,9 @@ public partial class cProcInstRepo : BOSet1
                 bot1.SetFldValue("SendTime", sendTime, rowId);   // 提前发送提醒
                 bot1.SetFldValue("SourceType", (int)op, rowId);
                 bot1.SetFldValue("SourceId", wi.WiId, rowId);
-                bot1.SetFldValue("State", (int)CESEnum_ImQState.eSending, rowId);
+                bot1.SetFldValue("State", (int)CESEnum_ImQSendState.notSend, rowId);
                 bot1.SetFldValue("ErrDesc", "", rowId);
-                bot1.SetFldValue("Target", CESEnum_ImQTarget.cePerson, rowId);
+                bot1.SetFldValue("Target", CESEnum_ImQTarget.client, rowId);
                 bot1.SetFldValue("FromDisp", wi.CreByName, rowId);
                 rowId++;
             }
@@ -414,9 +414,9 @@ public partial class cProcInstRepo : BOSet1
                 bot1.SetFldValue("SendTime", sendTime, rowId);// 提前发送提醒
                 bot1.SetFldValue("SourceType", (int)op, rowId);
                 bot1.SetFldValue("SourceId", wi.WiId, rowId);
-                bot1.SetFldValue("State", (int)CESEnum_ImQState.eSending, rowId);
+                bot1.SetFldValue("State", (int)CESEnum_ImQSendState.notSend, rowId);
                 bot1.SetFldValue("ErrDesc", "", rowId);
-                bot1.SetFldValue("Target", CESEnum_ImQTarget.ceDingAndWx, rowId);
+                bot1.SetFldValue("Target", CESEnum_ImQTarget.app, rowId);
                 bot1.SetFldValue("FromDisp", wi.CreByName, rowId);
                 rowId++;
             }
@@ -448,11 +448,11 @@ public partial class cProcInstRepo : BOSet1
         wi.TId = wft.TId;
         wi.TName = wft.TName;
         wi.PiId = piId;
-        wi.hgu = sids;
-        wi.hgy = desc;
-        wi.hha = afid;
+        wi.prevWi = sids;
+        wi.toId = desc;
+        wi.subWi = afid;
         // Transfer and in-task items are created already complete by the operator and have no
-        // pending handler, so hgy is cleared.
+        // pending handler, so toId is cleared.
         if(wft.TType == CESEnum_wfTaskType.transTask || wft.TType == CESEnum_wfTaskType.InTask)
         {
             wi.State = CESEnum_wiState.wiState_Com;
@@ -460,7 +460,7 @@ public partial class cProcInstRepo : BOSet1
             wi.ComByName = opUser.UserName;
             wi.ComBy_A = opUser.AgentId;
             wi.ComByName_A = opUser.AgentName;
-            wi.hgy = "";
+            wi.toId = "";
         }
         wi.First = first ? 1 : 0;
         wi.WiType = CESEnum_wiType.NormalWi;
@@ -472,7 +472,7 @@ public partial class cProcInstRepo : BOSet1
                 switch (wft.Flag)
                 {
                     case CESEnum_wftaskCoManner.MultiFill:
-                        wi.WiType = isFirstNode ? CESEnum_wiType.MultiFillFirstWi : CESEnum_wiType.MultiFillWi;
+                        wi.WiType = isFirstNode ? CESEnum_wiType.MultiFillVWi : CESEnum_wiType.MultiFillWi;
                         break;
                     case CESEnum_wftaskCoManner.parallel:
                         wi.WiType = CESEnum_wiType.ParallelWi;
@@ -516,7 +516,7 @@ public partial class cProcInstRepo : BOSet1
         string rc = "";
 
         // Reset before the loop so names are gathered fresh for this set of items.
-        _ResetUserNames();
+        ResetNoticeBuffer();
         for (int k = 0; k < uid.Length; k++)
         {
             if ((k == 0 && !isFirstNode) || wft.IfReadOnly)
@@ -529,7 +529,7 @@ public partial class cProcInstRepo : BOSet1
                 _CopyCase(rcid, wft.RtId, desc, rc, rcDesc);
                 _CopyFmt(wft.RtId, rc, rcid, kk);
             }
-            // The handler uid[k] goes into the desc slot, so each item's hgy holds exactly one
+            // The handler uid[k] goes into the desc slot, so each item's toId holds exactly one
             // handler.
             wi = _CreateWi(opUser, wft, ids[k], piId, rc, desc, uid[k], dlDate, rmdTime, rcDesc, false, "", false);
             wis.Add(wi.WiId, wi, 0);
@@ -544,7 +544,7 @@ public partial class cProcInstRepo : BOSet1
 
         
         // 创建数据到数据库
-        gxd.hip(wis);
+        gxd.addWi(wis);
      
 
         return piids;
@@ -552,7 +552,7 @@ public partial class cProcInstRepo : BOSet1
 
     /// <summary>
     /// Variant where all handlers share one record, and an extra summary item lists all created
-    /// item ids in hgu and hha.
+    /// item ids in prevWi and subWi.
     /// </summary>
     string _CreateWis(cWfTask wft, CESType_Operator opUser, string uids, string piId, string desc, string rcid, string kk = "", string rcDesc = "", DateTime dlDate = default(DateTime), DateTime rmdTime = default(DateTime))
     {
@@ -579,7 +579,7 @@ public partial class cProcInstRepo : BOSet1
         wix = _CreateWi(opUser, wft, piidx, piId, rcid, piids, "", default(System.DateTime), default(System.DateTime), "", true, piids, false);
 
         wis.Add(wix.WiId, wix, 0);
-        gxd.hip(wis);
+        gxd.addWi(wis);
 
         return piids;
     }
@@ -595,7 +595,7 @@ public partial class cProcInstRepo : BOSet1
 
         bool find = false;
         cWorkItem dest = null;
-        cWorkItems wis = gxd.hid(wft, wfPath, ref find);
+        cWorkItems wis = gxd.getWorkItemsBelongToP(wft, wfPath, ref find);
         if (wis.Count == 0)
         {
             // When the stored lookup finds none, items created earlier in this run and not yet
@@ -622,17 +622,17 @@ public partial class cProcInstRepo : BOSet1
             {
                 // A handler already listed on the joint item joins it directly without checking
                 // data conditions.
-                if (Pubfunc.f_itemExists(uids, wix.hha, ","))
+                if (Pubfunc.f_itemExists(uids, wix.subWi, ","))
                 {
                     find = true;
                     dest = wix;
                     break;
                 }
 
-                _CanJoinOrNot(wft, uids, rcId, desc, wix.hha, ref inIds, ref inCases);
+                _FindPossibleSubOfJoint(wft, uids, rcId, desc, wix.subWi, ref inIds, ref inCases);
                 if (!string.IsNullOrEmpty(inIds))
                 {
-                    _CopyFmt(wft.RtId, inCases, rcId, uids, t1);
+                    _CopyFmt(wft.RtId, inCases, rcId, uids);
                     dest = wix;
                     find = true;
                     break;
@@ -652,25 +652,25 @@ public partial class cProcInstRepo : BOSet1
             wiid = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdWiId, 1);
             // 这里要生成汇合的审批信息， 当是新生成的情况下
             dest = _CreateWi(op, wft, wiid, wfPath, rcId, uids1, "", default(System.DateTime), default(System.DateTime), "", false, "",false);
-            dest.hha = uids1;
+            dest.subWi = uids1;
             
             // The item is saved first and then kept in memory, so later branches in the same run
             // find it without a query.
-            gxd.hip(dest); // 先插入数据库
+            gxd.addWi(dest); // 先插入数据库
             gxp.Add(dest);
         }
         else
         {
             wiid = dest.WiId;
             // 增加处理人
-            if (!Pubfunc.f_itemExists(uids, dest.hha, ","))
+            if (!Pubfunc.f_itemExists(uids, dest.subWi, ","))
             {   // 待处理的人数加 1
                 // Adds the handlers so the joint item counts one more pending branch.
-                gxd.hiq(ref dest, uids);
+                gxd.addSubWi(ref dest, uids);
             }
         }
 
-        gxd.hit(op, wft, dest, ref cases, ref wf, desc);
+        gxd.completeWi(op, wft, dest, ref cases, ref wf, desc);
        
         return dest.WiId;
     }
@@ -680,7 +680,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     void _CopyFmt(string rtId, string rcId, string fromRcId = "", string sha = "")
     {
-        ESRtTables ts = _GetRtTablesInRuleAgent(rtId);
+        ESRtTables ts = gyk(rtId);
         string sql1 = "";
         string sql2 = "";
         CLDBCommon.cESParams bop1 = new CLDBCommon.cESParams();
@@ -691,7 +691,7 @@ public partial class cProcInstRepo : BOSet1
         {
             if (tb1.Created)
             {
-                sql2 = tb1.crk(true);
+                sql2 = tb1.GetSqlInsertFldNames(true);
                 // The parameters bind in order: the first ? is the new record id, the second the
                 // source.
                 sql1 = "insert into {0}({1},ExcelServerRtId,ExcelServerRcId,ExcelServerWiId,ExcelServerRn,ExcelServerCn) select {1}," +
@@ -774,7 +774,7 @@ public partial class cProcInstRepo : BOSet1
         cWorkflowRepo opWf = new cWorkflowRepo();
         opWf.Connect(m_oDba2Local);
 
-        opWf.hgd(wft.TId, ref inIds);
+        opWf.GetInTaskIds(wft.TId, ref inIds);
         if (string.IsNullOrEmpty(inIds))
             return "";
 
@@ -793,9 +793,8 @@ public partial class cProcInstRepo : BOSet1
         string find = "";
         for (int i = 0; i < bot1.RecordNum; i++)
         {
-            // Owed-parameter items never count as a branch waiting to join.
-            if (bot1.GetFldValue<int>("WiType", i) != (int)CESEnum_wiType.QianCanWi)
-                Pubfunc.f_appItemToList(bot1.GetFldText("WiId", i), ref find, ",", false);
+            // Every unfinished item of an incoming task counts (this version has no owed-parameter item type).
+            Pubfunc.f_appItemToList(bot1.GetFldText("WiId", i), ref find, ",", false);
         }
 
         // 找到了，还要检查是否符合数据汇合的条件
@@ -804,10 +803,10 @@ public partial class cProcInstRepo : BOSet1
 
         string inIds1 = "";
         string inCases = "";
-        _CanJoinOrNot(wft, uids, rcId, desc, find, ref inIds1, ref inCases);
+        _FindPossibleSubOfJoint(wft, uids, rcId, desc, find, ref inIds1, ref inCases);
         if (string.IsNullOrEmpty(inIds1))
             return "";
-        _CopyFmt(wft.RtId, inCases, rcId, uids, t1);
+        _CopyFmt(wft.RtId, inCases, rcId, uids);
         return inIds1;
     }
 }

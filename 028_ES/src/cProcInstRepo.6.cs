@@ -10,15 +10,15 @@ using CLDBCommon;
 
 public partial class cProcInstRepo : BOSet1
 {
-    private class TaskInfo
+    private class fqwdHelper
     {
-        public int Id;
-        public string Text1 = "";
-        public string Text2 = "";
-        public string Text3 = "";
-        public string Text4 = "";
-        public string Text5 = "";
-        public TaskInfo()
+        public int TId;
+        public string TableName = "";
+        public string WiId = "";
+        public string RcId = "";
+        public string Operator = "";
+        public string Tag = "";
+        public fqwdHelper()
         {
         }
     }
@@ -122,8 +122,8 @@ public partial class cProcInstRepo : BOSet1
         }
         ESUserRepo userRepo = new ESUserRepo();
         userRepo.Connect(this.m_oDba);
-        ESUsers users = userRepo.efb(todoUserIds);
-        // A null result from efb signals failure and is raised as an error. An empty collection
+        ESUsers users = userRepo.GetUserInfos(todoUserIds);
+        // A null result from GetUserInfos signals failure and is raised as an error. An empty collection
         // only means there is no one to notify.
         if (users == null)
         {
@@ -177,7 +177,7 @@ public partial class cProcInstRepo : BOSet1
             task.Notices.hcf(CESEnum_wftNoticeType.done, ref subject, ref mailBody);
             string logInfo = ra.alv(mailBody, ResourceExternal.ErrMsg(35553, new string[] { task.TName }));
             string log = ra.alv(subject, ResourceExternal.ErrMsg(35554, new string[] { task.TName }));
-            this.gzk(wi.WiId, mailTo, log, logInfo, wi.RcId);
+            this._CreateWiEmail(wi.WiId, mailTo, log, logInfo, wi.RcId);
         }
     }
 
@@ -192,7 +192,7 @@ public partial class cProcInstRepo : BOSet1
 
     internal cWorkItem GetWorkItem(string wiId)
     {
-        return this.gxd.hib(wiId);
+        return this.gxd.getWorkItem(wiId);
     }
     /// <summary>
     /// Stops every case in the comma-separated rcIds, for example "a,b" becomes the SQL list
@@ -305,7 +305,7 @@ public partial class cProcInstRepo : BOSet1
         {
             if (current.Created)
             {
-                string text2 = current.crk(true);
+                string text2 = current.GetSqlInsertFldNames(true);
                 string text3 = SqlHelper.AddSquareBrackets(current.RealName + "_wi", this.m_oDba.DBMSType);
                 sql = string.Format("select 1 from {0} where ExcelServerWiId='{1}'", text3, wiId.Replace("'", "''"));
                 using (CLDBCommon.IESRecordset iESRecordset = this.m_oDba.ExecQuery(sql, parameters, null))
@@ -372,7 +372,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     private void CalcDeadline(cWfTask task, ref DateTime dlDate, ref DateTime rmdTime, string keyId = "")
     {
-        if (task.DLType.IfDeadLine == CESEnum_wfdlType.@false)
+        if (task.DLType.IfDeadLine == CESEnum_wfdlType.noDeadline)
         {
             return;
         }
@@ -381,7 +381,7 @@ public partial class cProcInstRepo : BOSet1
         {
             Dictionary<string, object> dictRv = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
             ESRtTableRepo repo = new ESRtTableRepo();
-            repo.ctt(task.RtId, task.DLType.DlRtfId.ToString(), keyId, ref dictRv, false, m_oDba2Local);
+            repo.GetExcelScriptData_(task.RtId, task.DLType.DlRtfId.ToString(), keyId, ref dictRv, false, m_oDba2Local);
             // The field value comes back under "F" plus the field id, for example DlRtfId 7 gives
             // key "F7"; the lookup ignores case.
             string key = "F" + task.DLType.DlRtfId.ToString();
@@ -441,7 +441,7 @@ public partial class cProcInstRepo : BOSet1
 
         // The reminder is the deadline minus RmdNum units. For example, a 10:00 deadline with 2
         // hours gives 08:00. An unknown unit leaves rmdTime as passed in.
-        if (task.DLType.IfRemind != CESEnum_wfrmdManner.@false)
+        if (task.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
         {
             switch (task.DLType.RmdUnit)
             {
@@ -619,13 +619,13 @@ public partial class cProcInstRepo : BOSet1
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, cWorkItem.Desc);
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_CreBy, cWorkItem.CreByName);
                 cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_DlDate, (cWorkItem.DlDate > new DateTime(1900, 1, 1)) ? cWorkItem.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.hgx);
+                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.toId);
                 string text2 = "";
                 string text3 = "";
                 cWfTask.Notices.hcf(CESEnum_wftNoticeType.deadLine, ref text2, ref text3);
                 string mailBody = cRuleAgent.alv(text3, ResourceExternal.ErrMsg(35556, new string[] { cWfTask.TName }));
                 string log = cRuleAgent.alv(text2, ResourceExternal.ErrMsg(35557, new string[] { cWfTask.TName }));
-                this.gzk(cWorkItem.WiId, cWorkItem.MailTo, log, mailBody, cWorkItem.RcId);
+                this._CreateWiEmail(cWorkItem.WiId, cWorkItem.MailTo, log, mailBody, cWorkItem.RcId);
                 // The next reminder time is written only after the notice has been sent.
                 this.UpdateRemindTime(cWorkItem, cWfTask);
             }

@@ -119,7 +119,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
     	
 	    // A rule has exactly one detail row (One2One), so it always goes into row 0.
 	    BOTable subTable = SubTable("ES_RuleInsDetail");
-	    subTable.SetFldValue("RuleId", bo.RuleId, bo.OriginalRuleId, i);
+	    subTable.SetFldValue("RuleId", bo.RuleId, bo.OldId, i);
 	    subTable.SetFldValue("RtIdDest", bo.RtIdDest, i, false);
 	    subTable.SetFldValue("DtIdDest", bo.DtIdDest, i, false);
 	    subTable.SetFldValue("Matcher", bo.Matcher, i, false);
@@ -133,7 +133,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             si = bo.SetManner.Item(l);
 
             subTable = SubTable("ES_URuleFill");
-            subTable.SetFldValue("RuleId", bo.RuleId, bo.OriginalRuleId, l);
+            subTable.SetFldValue("RuleId", bo.RuleId, bo.OldId, l);
             subTable.SetFldValue("FldIdDest", si.FldIdDest, l, false);
             subTable.SetFldValue("Expr", si.Expr, l, false);
             subTable.SetFldValue("IsUnique", si.IsUnique ? 1 : 0, l, false);
@@ -157,7 +157,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             cRuleBase baseRule = x;
             PrepareSave_(ref baseRule);
-            ValidateManner(x, x.SetManner);
+            _CheckUpdRtDataEncrypt(x, x.SetManner);
             x.RuleSpec = x.GenSpec(m_oConnState, "", "");
             // Errors from preparation, fill validation and spec generation are all gathered into
             // ErrInfo and checked once, before anything is written.
@@ -185,7 +185,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             if (bCommit)
             {
                 // The object is marked saved only after a successful commit.
-                x.MarkSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return bCommit;
 
@@ -280,7 +280,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             cRuleBase baseRule = x;
             PrepareSave_(ref baseRule);
-            ValidateManner(x, x.SetManner);
+            _CheckUpdRtDataEncrypt(x, x.SetManner);
             // The replace arguments are passed to spec generation, so a renamed table or field can
             // be written into the regenerated spec.
             x.RuleSpec = x.GenSpec(m_oConnState, replaceDtName, replaceFldNames);
@@ -306,7 +306,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             if (bCommit)
             {
-                x.MarkSaved();
+                x.__n280381b4c8703632d91e387f();
             }
             return bCommit;
         }
@@ -341,7 +341,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             {
                 MainTable.AddValue2Filter("RuleId", arr[i]);
             }
-            MainTable.SetFilter("RuleType",(int)Enum_RuleType.ExcelRuleInsDetail);
+            MainTable.SetFilter("RuleType",(int)Enum_RuleType.eRuleInsDetail);
 
             if (!GetList(true, false))
                 return false;
@@ -387,7 +387,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             MainTable.SetFilterIn("RuleId", ruleIds);
 
             if(!containDisabled)
-                MainTable.SetFilter("Op", ((int)Enum_RuleOp.disabled).ToString(),"not like");
+                MainTable.SetFilter("Op", ((int)Enum_esRuleOp.eDisabled).ToString(),"not like");
 
             if (!GetList(true, false))
                 return null;
@@ -428,7 +428,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             // the query.
             if (!filter.ContainDisabled)
             {
-                if (Pubfunc.f_itemExists(((int)Enum_RuleOp.disabled).ToString(), bo.Op))
+                if (Pubfunc.f_itemExists(((int)Enum_esRuleOp.eDisabled).ToString(), bo.Op))
                     continue;
             }
             // Rules are keyed by RuleId here, while GetList adds them without a key.
@@ -478,7 +478,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 		temRepo.Connect(m_oDba);
         // The destination template and table are resolved by name in this database, so ids are
         // never taken from the XML.
-        bo.RtIdDest = temRepo.GetIdByName(bo.RtNameDest);
+        bo.RtIdDest = temRepo.GetRtIdByName(bo.RtNameDest);
 
         bo.DtNameDest = Pubfunc.getNodeAttr(rule, "DtNameDest","");
         ESDBTableRepo tblRepo = new ESDBTableRepo();
@@ -501,7 +501,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
         XmlElement vNode = (XmlElement)rule.SelectSingleNode("Manners");
         // Fills are read against the destination table's fields.
-        bo.SetManner.LoadFromXml(vNode, tbl.Fields);
+        bo.SetManner.LoadFromConfigNode(vNode, tbl.Fields);
         
         
         bo.MakeDesc();

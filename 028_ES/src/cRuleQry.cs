@@ -123,7 +123,7 @@ public class cRuleQry : cRuleBase
     {
         get
         {
-            return ESQryRepo.bhe(this.RuleSpec);
+            return ESQryRepo.hasPara(this.RuleSpec);
         }
     }
 
@@ -139,7 +139,7 @@ public class cRuleQry : cRuleBase
             string szTabName = "T" + m_oFillManner.RttIdDest.ToString();
             if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross)
             {
-                szTabName = szTabName + "_" + m_oFillManner.axa().ToString();
+                szTabName = szTabName + "_" + m_oFillManner.GetFirstHeadMarkIndex().ToString();
             }
             return szTabName;
         }
@@ -190,7 +190,7 @@ public class cRuleQry : cRuleBase
             return;
         }
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
-        m_oFillManner.axd(replaceDtName, replaceFldNames);
+        m_oFillManner.ReplaceNameInExpr(replaceDtName, replaceFldNames);
 
         // ExecCondition
         if (!string.IsNullOrEmpty(this.ExecCondition))
@@ -211,8 +211,8 @@ public class cRuleQry : cRuleBase
         // JoinCond
         if (!string.IsNullOrEmpty(this.JoinCond))
         {
-            this.xmlDoc.LoadXml(this.JoinCond);
-            XmlElement xmlJoinCond = this.xmlDoc.DocumentElement;
+            this.m_xmllUtil.LoadXml(this.JoinCond);
+            XmlElement xmlJoinCond = this.m_xmllUtil.DocumentElement;
             string szExecExpr = "";
             string szRet = "";
             foreach (XmlElement xmlJoin in xmlJoinCond.ChildNodes)
@@ -237,8 +237,8 @@ public class cRuleQry : cRuleBase
         // SortFlds
         if (!string.IsNullOrEmpty(this.SortFlds))
         {
-            this.xmlDoc.LoadXml(this.SortFlds);
-            XmlElement xmlSort = this.xmlDoc.DocumentElement;
+            this.m_xmllUtil.LoadXml(this.SortFlds);
+            XmlElement xmlSort = this.m_xmllUtil.DocumentElement;
             string szExecExpr = "";
             string szRet = "";
             foreach (XmlElement xmlNode in xmlSort.ChildNodes)
@@ -566,7 +566,7 @@ public class cRuleQry : cRuleBase
         xmlRtt.AppendChild(xmlRtf);
 
         // Only a cross destination where axa() is 0 has a second key column, cn.
-        if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.axa() == 0)
+        if (m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.GetFirstHeadMarkIndex() == 0)
         {
             xmlRtf = m_xmllUtil.CreateElement("f");
             xmlRtf.SetAttribute("id", "0");
@@ -876,7 +876,7 @@ public class cRuleQry : cRuleBase
         {
             oFillItem = oFillItem_in;
             // Formula items are checked as strings whatever their field type.
-            oBaseType = oFillItem.Op == Enum_RuleFillOp.esFillOpSetFormula ? CESEnum_BaseType.esBaseTypeString : oFillItem.BaseType;
+            oBaseType = (ClESRule.ESRuleDataType)(oFillItem.Op == Enum_RuleFillOp.esFillOpSetFormula ? CESEnum_BaseType.esBaseTypeString : oFillItem.BaseType);
             if (!m_oExp.Verify(oBaseType, oFillItem.Expr, ref szExpSpec))
             {
                 throw new ESUserInputException(m_oExp.ErrDescription);
@@ -889,14 +889,14 @@ public class cRuleQry : cRuleBase
             // 处理函数表格
             getSql_procFuncTable(ref szExpTxt, ref dicFunc);
 
-            oFillItem.awx = szExpTxt;
+            oFillItem.ExprInSql = szExpTxt;
 
             // 设置字段别名
             szFinalAlias = getFinalAlias(oFillItem);
 
             // For a pivot destination the match fields are not selected. The rows are tied back
             // through the rn/cn keys added later instead.
-            if (m_oFillManner.DestTabStyle != CESEnum_TabStyle.cross || m_oFillManner.axa() != 0 || oFillItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
+            if (m_oFillManner.DestTabStyle != CESEnum_TabStyle.cross || m_oFillManner.GetFirstHeadMarkIndex() != 0 || oFillItem.Op != Enum_RuleFillOp.esFillOpMatchWith)
             {
                 dicIn_Sel.Add(szFinalAlias, szExpTxt);
             }
@@ -909,15 +909,15 @@ public class cRuleQry : cRuleBase
             m_xmllUtil.LoadXml(szExpSpec);
             xmlFldSpec.AppendChild(m_xmllUtil.DocumentElement);
 
-            aph(xmlFldSpec, "select");
+            Add2AllExpr_(xmlFldSpec, "select");
 
-            if (!m_oFillManner.awz)
+            if (!m_oFillManner.HasAggregate)
             {
-                m_oFillManner.awz = apj(xmlFldSpec);
+                m_oFillManner.HasAggregate = HasGroupByItem_(xmlFldSpec);
             }
             // Per-item sort order only counts when no dropdown order is set. Otherwise the
             // dropdown order below is the only sort.
-            if (string.IsNullOrEmpty(m_oFillManner.DropdownOrdBy) && oFillItem.Ord != CESEnum_OrdType.eOrderNone)
+            if (string.IsNullOrEmpty(m_oFillManner.DropdownOrdBy) && oFillItem.Ord != CESEnum_OrdType.eOrderByNone)
             {
                 listIn_ReOrder.Add(szFinalAlias + (oFillItem.Ord == CESEnum_OrdType.eOrderByDesc ? " desc " : ""));
             }
@@ -927,7 +927,7 @@ public class cRuleQry : cRuleBase
         {
             if (!string.IsNullOrEmpty(m_oFillManner.DropdownOrdBy))
             {
-                oBaseType = _getFldBaseType(m_oFillManner.DropdownOrdBy);
+                oBaseType = (ClESRule.ESRuleDataType)(_getFldBaseType(m_oFillManner.DropdownOrdBy));
                 if (!m_oExp.Verify(oBaseType, m_oFillManner.DropdownOrdBy, ref szExpSpec))
                 {
                     throw new ESUserInputException(m_oExp.ErrDescription);
@@ -940,10 +940,10 @@ public class cRuleQry : cRuleBase
                 xmlFldSpec.SetAttribute("finalSql", szExpTxt);
                 m_xmllUtil.LoadXml(szExpSpec);
                 xmlFldSpec.AppendChild(m_xmllUtil.DocumentElement);
-                aph(xmlFldSpec, "select");
-                if (!m_oFillManner.awz)
+                Add2AllExpr_(xmlFldSpec, "select");
+                if (!m_oFillManner.HasAggregate)
                 {
-                    m_oFillManner.awz = apj(xmlFldSpec);
+                    m_oFillManner.HasAggregate = HasGroupByItem_(xmlFldSpec);
                 }
                 szFinalAlias = szExpTxt;
                 dicIn_Sel.Add(szFinalAlias, szFinalAlias);
@@ -1030,7 +1030,7 @@ public class cRuleQry : cRuleBase
         m_oExp.FormDataIn = 0;
         string szAllCond = _CombineFilterAndJoin(this.FilterCond, this.JoinCond);
         string szExpSpec = "";
-        if (!m_oExp.Verify(CESEnum_BaseType.esBaseTypeBoolean, szAllCond, ref szExpSpec))
+        if (!m_oExp.Verify(ESRuleDataType.kDataTypeLogic, szAllCond, ref szExpSpec))
         {
             throw new ESUserInputException(m_oExp.ErrDescription);
         }
@@ -1052,7 +1052,7 @@ public class cRuleQry : cRuleBase
             listIn_Where.Add(szCaxDDS);
         }
 
-        aph(szExpUseAlias, "where");
+        Add2AllExpr_(szExpUseAlias, "where");
     }
 
     // 匹配回填条件处理
@@ -1064,12 +1064,12 @@ public class cRuleQry : cRuleBase
         }
         string szTmpTabAlias = getTabAlias_(enum_fromTableType.tbTempTable, m_oFillManner.RttIdDest, "");
         bool bIsPivot = false;
-        bIsPivot = m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.axa() == 0;
+        bIsPivot = m_oFillManner.DestTabStyle == CESEnum_TabStyle.cross && m_oFillManner.GetFirstHeadMarkIndex() == 0;
 
         // 构造select
         string szKeyAlias = szTmpTabAlias + ".rn";
         dicIn_Sel.Add("rn", szKeyAlias);
-        if (m_oFillManner.awz || listIn_Where.Count > 0)
+        if (m_oFillManner.HasAggregate || listIn_Where.Count > 0)
         {
             listIn_Having.Add(szKeyAlias);
         }
@@ -1079,7 +1079,7 @@ public class cRuleQry : cRuleBase
         {
             szKeyAlias2 = szTmpTabAlias + ".cn";
             dicIn_Sel.Add("cn", szKeyAlias2);
-            if (m_oFillManner.awz || listIn_Where.Count > 0)
+            if (m_oFillManner.HasAggregate || listIn_Where.Count > 0)
             {
                 listIn_Having.Add(szKeyAlias2);
             }
@@ -1105,10 +1105,10 @@ public class cRuleQry : cRuleBase
                 {
                     _AddIsNull(oFillItem.BaseType, this.DBMSType2, ref szSwcRtfFormal);
                 }
-                szWhereFormal = oFillItem.awx + "=" + szSwcRtfFormal;
+                szWhereFormal = oFillItem.ExprInSql + "=" + szSwcRtfFormal;
                 // Items flagged aww are matched in HAVING and their temp column is grouped. All
                 // others go to WHERE. Contains keeps duplicate terms out.
-                if (oFillItem.aww)
+                if (oFillItem.Locked)
                 {
                     if (!listIn_Where.Contains(szWhereFormal))
                     {
@@ -1127,7 +1127,7 @@ public class cRuleQry : cRuleBase
         }
     }
 
-    internal string ayb(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
+    internal string GetExecConSpec(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
     {
         if (string.IsNullOrEmpty(this.ExecCondition))
         {
@@ -1135,27 +1135,27 @@ public class cRuleQry : cRuleBase
         }
         // Copied into a local because aql takes the spec by ref.
         string szSpec = this.ExecCondition;
-        return this.aql(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
+        return this.GetConditonSpec_(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
     }
 
-    internal string ayc(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
+    internal string GetStartCondSpec(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
     {
         if (string.IsNullOrEmpty(this.StartCondText))
         {
             return "";
         }
         string szSpec = this.StartCondText;
-        return this.aql(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
+        return this.GetConditonSpec_(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
     }
 
-    internal string ayd(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
+    internal string GetStopCondSpec(CESTypeConnState conState, string replaceDtName = "", string replaceFldNames = "")
     {
         if (string.IsNullOrEmpty(this.StopCondText))
         {
             return "";
         }
         string szSpec = this.StopCondText;
-        return this.aql(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
+        return this.GetConditonSpec_(conState, this.RtId, ref szSpec, this.Dts, replaceDtName, replaceFldNames, true);
     }
 
     /// <summary>
@@ -1203,7 +1203,7 @@ public class cRuleQry : cRuleBase
             szDtOut = szDtOut + this.GetErrMsg(0x8B1B);
         }
         // Continuation lines are indented with cstSpace.
-        string szReturn2 = this.cstSpace;
+        string szReturn2 = cstSpace;
         string szReturn = System.Environment.NewLine;
         if (!string.IsNullOrEmpty(szJoinCond))
         {
@@ -1358,7 +1358,7 @@ public class cRuleQry : cRuleBase
         for (int i = 0; i < m_oFillManner.Count; i++)
         {
             oFillItem = m_oFillManner[i];
-            if (oFillItem.Ord != CESEnum_OrdType.eOrderNone)
+            if (oFillItem.Ord != CESEnum_OrdType.eOrderByNone)
             {
                 if (!string.IsNullOrEmpty(szOrder))
                 {
@@ -1475,7 +1475,7 @@ public class cRuleQry : cRuleBase
         xmlRule.SetAttribute("IsUnLock", this.IsUnLock ? "1" : "0");
 
         xmlRule.SetAttribute("RuleRemark", this.RuleRemark);
-        xmlRule.AppendChild(this.m_oFillManner.axe(xmlDoc));
+        xmlRule.AppendChild(this.m_oFillManner.SaveManner(xmlDoc));
 
         return xmlRule;
     }

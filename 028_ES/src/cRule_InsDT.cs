@@ -65,7 +65,7 @@ public class cRuleInsDT : cRuleBase
 
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-        m_setManner._ReplaceNameInContent(replaceDtName, replaceFldNames);
+        m_setManner.updateExpr(replaceDtName, replaceFldNames);
         ChangDtNameWithNewOne_(ref Dts, replaceDtName);
         ChangDtNameWithNewOne_(ref DtNameDest, replaceDtName);
         MakeDesc();
@@ -135,7 +135,7 @@ public class cRuleInsDT : cRuleBase
             if (!string.IsNullOrEmpty(ExecCond))
             {
                 XmlNode xCond = xSpecs.AppendChild(m_xmllUtil.CreateElement("cond"));
-                xCond.InnerXml = _getCond(st, replaceDtName, replaceFldNames);
+                xCond.InnerXml = GetExecCondSpec_(st, replaceDtName, replaceFldNames);
             }
             return xSpecs.OuterXml;
         }
@@ -265,13 +265,13 @@ public class cRuleInsDT : cRuleBase
         foreach (CESType_URuleFill it in SetManner)
         {
             // 获取单个字段设定sql
-            _ParseExpression(ref m_oAllExpr, it.Expr, it.BaseType, ref sqlSpec, ref bHasGrp, ref xspc);
+            _ParseExpression(ref m_oAllExpr, it.Expr, (ClESRule.ESRuleDataType)it.BaseType, ref sqlSpec, ref bHasGrp, ref xspc);
             xFld = m_xmllUtil.CreateElement("fld");
             xFld.SetAttribute("finalSql", sqlSpec);
             // 填充expSpec
             xFld.AppendChild(xspc);
             // 获取expfunc和参数
-            _SO_procExpr(xFld, "select");
+            Add2AllExpr_(xFld, "select");
             // 添加到哈希
             hash.Add(dtDest.Fields.Item(it.FldName).RealName, sqlSpec);
         }
@@ -281,13 +281,13 @@ public class cRuleInsDT : cRuleBase
             case Enum_RuleType.eRuleMail:
                 hash.Add(cst_SysFld_AppId, cst_SysVar_AppId);
                 hash.Add("CreTime", SqlHelper.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime, DBMSType2));
-                hash.Add("EmType", ((int)Enum_RuleEmType.rmtSend).ToString());
+                hash.Add("EmType", ((int)CESEnum_mailType.emDm).ToString());
                 hash.Add("RcId", cst_SysVar_RcId);
                 break;
             case Enum_RuleType.eRuleSms:
                 hash.Add(cst_SysFld_AppId, cst_SysVar_AppId);
                 hash.Add("CreTime", SqlHelper.dbFuncSpec(CESEnum_dbFunc.dbfSysDateTime, DBMSType2));
-                hash.Add("SmType", ((int)Enum_RuleSmType.rmtToClient).ToString());
+                hash.Add("SmType", ((int)CESEnum_SmType.smDm).ToString());
                 hash.Add("Pri", "3");
                 hash.Add("RelaId", cst_SysVar_RcId);
                 break;
@@ -502,7 +502,7 @@ public class cRuleInsDT : cRuleBase
         xRule.SetAttribute("UpdWhenExists", UpdWhenExists ? "1" : "0");
         xRule.SetAttribute("ExecCond", ExecCond);
         //
-        xRule.AppendChild(m_setManner._SO(doc));
+        xRule.AppendChild(m_setManner.SaveAsConfigNode(doc));
 
         return xRule;
     }

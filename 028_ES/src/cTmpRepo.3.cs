@@ -165,9 +165,9 @@ public partial class cTmpRepo:cBORepo
                 x.Prop.WorkSectionPromptUseType = CESEnum_WorkSectionPromptUseType.system;
             }
 
-            // bcz runs before the transaction opens, so anything it prepares is in place before
+            // SaveTmp runs before the transaction opens, so anything it prepares is in place before
             // the insert.
-            bcz(ref x, fileName,false);
+            SaveTmp(ref x, fileName,false);
 
             BeginTrans(ref trans);
 
@@ -407,8 +407,8 @@ public partial class cTmpRepo:cBORepo
 
         if(withPic)
         {
-            // With withPic set, bdu(rtId) is called before the style text is returned.
-            this.bdu(rtId);
+            // With withPic set, MoveTmpPics(rtId) is called before the style text is returned.
+            this.MoveTmpPics(rtId);
         }
 
         return tbExlTmp.GetFldSource("Css", 0);
@@ -461,14 +461,14 @@ public partial class cTmpRepo:cBORepo
             string tbNames = "ES_Tmp,ES_TmpProp";
 
             //注意要将related_name定义好
-            this.bdq(ref x, ref relas1);
+            this.ParseRuleExp(ref x, ref relas1);
             if (withAcl)
             {
-                this.bdj(ref x, ref relas2);
+                this.PrepareAclRelations(ref x, ref relas2);
                 tbNames += ",ES_Acl,ES_AclDept";
             }
 
-            bcz(ref x, "", true);
+            SaveTmp(ref x, "", true);
 
             this.BeginTrans(ref trans);
 
@@ -569,7 +569,7 @@ public partial class cTmpRepo:cBORepo
             }
 
             //索引
-            System.Text.RegularExpressions.MatchCollection match = bcs.Matches(x.IndexSpec);
+            System.Text.RegularExpressions.MatchCollection match = fixShtAndColRegex.Matches(x.IndexSpec);
             rela = new ESType_RuleRelation();
             for (int i=0; i<match.Count; i++)
             {
@@ -579,21 +579,21 @@ public partial class cTmpRepo:cBORepo
             dataRefMgr.SetDataRef(Enum_DataRef_RefType.eRefInSummary, x.RtId, rela.RelaRtts, rela.RelaRtfs, rela.RelaDataTables, rela.RelaDataFields, "");
 
             //数据锁定
-            if(x.LockExpSpec != x.bci)
+            if(x.LockExpSpec != x.lockExpSpec)
             {
-                this.bdi(x.RtId, x.LockExpSpec, x.LockExpDependDate, 0);
+                this.AddTrigger_DependDate(x.RtId, x.LockExpSpec, x.LockExpDependDate, 0);
             }
 
             //删除约束
-            if (x.LockDeleteExpSpec != x.bcm)
+            if (x.LockDeleteExpSpec != x.lockDeleteExpSpec)
             {
-                this.bdi(x.RtId, x.LockDeleteExpSpec, x.LockDeleteExpDependDate, 1);
+                this.AddTrigger_DependDate(x.RtId, x.LockDeleteExpSpec, x.LockDeleteExpDependDate, 1);
             }
 
             //数据隐藏
-            if (x.HidExpSpec != x.bck)
+            if (x.HidExpSpec != x.hidExpSpec)
             {
-                this.bdi(x.RtId, x.HidExpSpec, x.HidExpDependDate, 2);
+                this.AddTrigger_DependDate(x.RtId, x.HidExpSpec, x.HidExpDependDate, 2);
             }
 
             // The post-commit call on the template runs only when the commit succeeds, so on any
@@ -661,7 +661,7 @@ public partial class cTmpRepo:cBORepo
     private void SetWaterMarkingValues(ESWaterMarking x, int row = 0)
     {
         BOTable tb = this.SubTable("ES_TmpWaterMarking");
-        tb.SetFldValue("RtId", x.RtId, x.cvd, row, null, Enum_FldValueState.normal, true, false);
+        tb.SetFldValue("RtId", x.RtId, x._RtId, row, null, Enum_FldValueState.normal, true, false);
         // The watermark row is tied to the whole template, with SheetId 0, and the UseFor value is
         // part of its key.
         tb.SetFldValue("SheetId", 0, 0, row, null, Enum_FldValueState.normal, true, false);
@@ -673,7 +673,7 @@ public partial class cTmpRepo:cBORepo
         tb.SetFldValue("WaterMarkingAngle", x.WaterMarking.Angle, row, false, null, Enum_FldValueState.normal, true, false, true);
         if (x.WaterMarking.Image != null)
         {
-            string imgStr = ESWaterMarking.cvf(x.WaterMarking.Image ,x.WaterMarking.ImageFormat);
+            string imgStr = ESWaterMarking.BitmapToBase64(x.WaterMarking.Image ,x.WaterMarking.ImageFormat);
             // An image that encodes to an empty string is stored as an explicit null, the same as
             // having no image at all, rather than as an empty blob.
             if (string.IsNullOrEmpty(imgStr))

@@ -53,7 +53,7 @@ public partial class cTmpRepo : cBORepo
                 {
                     // For the lock state, rows at state 2 are kept out of the reset. A plain
                     // template update never clears them.
-                    bo4Upd.SetFilter(stateFld, 2, vOperateSign: "<>");
+                    bo4Upd.SetFilter(stateFld, 2, op: "<>");
                 }
                 // Case 0 resets both the state and the in-server marker to 0, so the rule run and
                 // the dependDate pass below start from a clean set.
@@ -94,7 +94,7 @@ public partial class cTmpRepo : cBORepo
                 {
                     bo4Upd.SetFilter("WiId", wiId);
                 }
-                bo4Upd.SetFilter(stateFld, 3, vOperateSign: "<>");
+                bo4Upd.SetFilter(stateFld, 3, op: "<>");
                 // The row filter becomes stateFld <> 3 with value 4 added to the filter. Case 8 in
                 // the SQL condition likewise leaves states 3 and 4 out.
                 bo4Upd.AddValue2Filter(stateFld, "4");
@@ -333,12 +333,12 @@ public partial class cTmpRepo : cBORepo
         {
             return null;
         }
-        cTmp cTmp = bct(0,true,withSheetInfo);
+        cTmp cTmp = LoadTmp(0,true,withSheetInfo);
         //水印
         if (withWaterMark)
         {
             // WaterMarkingUseType 0 means no watermark, so ESWaterMarking is cleared to null
-            // rather than left at whatever bct filled in.
+            // rather than left at whatever LoadTmp filled in.
             if ((int)cTmp.Prop.WaterMarkingUseType != 0)
             {
                 BOTable boTmpWaterMarking = SubTable("ES_TmpWaterMarking");
@@ -359,10 +359,10 @@ public partial class cTmpRepo : cBORepo
                     SetErr(boTmpWaterMarking.ErrInfo);
                     return null;
                 }
-                bcw(ref cTmp.Prop.ESWaterMarking);
+                LoadWaterMarking(ref cTmp.Prop.ESWaterMarking);
                 if (cTmp.Prop.WaterMarkingUseType == CESEnum_WaterMarkingUseType.custom)
                 {
-                    bdp(cTmp.RtId, ref cTmp.Prop.ESWaterMarking);
+                    FieldIdsToWordDesc(cTmp.RtId, ref cTmp.Prop.ESWaterMarking);
                 }
             }
             else
@@ -412,7 +412,7 @@ public partial class cTmpRepo : cBORepo
         cTmp.ObjId = subTable.GetFldValue<int>("ObjId");
         cTmp.RtId = rtId;
         cTmp.RtId_0 = rtId;
-        bcu(ref cTmp);
+        Load_ES_Tmp(ref cTmp);
         GetProp_Local(localDbKey, ref cTmp);
         return cTmp;
     }
@@ -432,7 +432,7 @@ public partial class cTmpRepo : cBORepo
             SetErr(string.Format("The properties of template '{0}' does not exist.", x.RtId), CESEnum_ErrType.Customed, "");
             return false;
         }
-        bcv(ref x);
+        Load_ES_TmpProp(ref x);
         return true;
     }
     /// <summary>
@@ -645,7 +645,7 @@ public partial class cTmpRepo : cBORepo
         obj.JoinCond = joinCond;
         obj.UseIsNull = true;
         // An empty result is treated as failure and raises the rule object's error.
-        ret = obj.ayz(m_oConnState, currRtt, currRtf, true);
+        ret = obj.GetSpecXml(m_oConnState, currRtt, currRtf, true);
         if (string.IsNullOrEmpty(ret))
         {
             ThrowError(obj.ErrInfo);
@@ -885,7 +885,7 @@ public partial class cTmpRepo : cBORepo
         }
         // Points the blob read at saveDir. GetFldSource then returns the local path of the file
         // that was written there.
-        subTable.hkj = saveDir;
+        subTable.SourceFilePath = saveDir;
         if (!subTable.GetOne("TmpFile"))
         {
             ThrowError(subTable.ErrInfo);
@@ -957,7 +957,7 @@ public partial class cTmpRepo : cBORepo
             }
             cRuleBaseRepo cRuleBaseRepo = new cRuleBaseRepo();
             cRuleBaseRepo.JoinTrans(this);
-            if (!cRuleBaseRepo.aqu(rtId))
+            if (!cRuleBaseRepo.DelByRt(rtId))
             {
                 ThrowError(cRuleBaseRepo.ErrInfo);
             }
@@ -970,25 +970,25 @@ public partial class cTmpRepo : cBORepo
             // This repository joins the raw connection rather than the repository transaction
             // wrapper, unlike the others.
             eSRtTableRepo.JoinTrans(m_oDba);
-            if (!eSRtTableRepo.ctf(rtId))
+            if (!eSRtTableRepo.DeleteAll_(rtId))
             {
                 ThrowError(eSRtTableRepo.ErrInfo);
             }
             ESDelTaskRepo eSDelTaskRepo = new ESDelTaskRepo();
             eSDelTaskRepo.JoinTrans(this);
-            if (!eSDelTaskRepo.cjy(rtId))
+            if (!eSDelTaskRepo.RemoveTemplateSteps(rtId))
             {
                 ThrowError(eSDelTaskRepo.ErrInfo);
             }
             ESResaveTaskRepo eSResaveTaskRepo = new ESResaveTaskRepo();
             eSResaveTaskRepo.JoinTrans(this);
-            if (!eSResaveTaskRepo.cll(rtId))
+            if (!eSResaveTaskRepo.DeleteByRtId(rtId))
             {
                 ThrowError(eSResaveTaskRepo.ErrInfo);
             }
             ESInitDataTaskRepo eSInitDataTaskRepo = new ESInitDataTaskRepo();
             eSInitDataTaskRepo.JoinTrans(this);
-            if (!eSInitDataTaskRepo.ckh(rtId))
+            if (!eSInitDataTaskRepo.DeleteByRtId(rtId))
             {
                 ThrowError(eSInitDataTaskRepo.ErrInfo);
             }

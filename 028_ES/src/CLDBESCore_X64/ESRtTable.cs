@@ -5,7 +5,7 @@ namespace CLDBESCore_X64
     ///<summary>Table region of a Word report template</summary>
     public class ESRtTableWord : BOItem
     {
-        internal int cuh;
+        internal int SupportTrans;
 
         public int SheetId;
 
@@ -46,7 +46,7 @@ namespace CLDBESCore_X64
             set { dbTable.Id = value; }
         }
         ///<summary>Id of the underlying database table as last saved</summary>
-        internal System.Int32 hlu
+        internal System.Int32 DtId_0
         {
             get { return dbTable.Id_0; }
         
@@ -97,8 +97,8 @@ namespace CLDBESCore_X64
         public bool HasGrp{
             get {
                 bool value=false;
-                foreach(ESRtFieldWord field in Fields){
-                    if(field.GrpNo>0){
+                foreach(ESRtFieldWord fld in Fields){
+                    if(fld.GrpNo>0){
                         value=true;
                         break;
                     }

@@ -171,6 +171,8 @@ namespace CommonLib
         Assign = 1,
         AssignInAuthScopes,
         InAuthScopes = 0,
+        /// <summary>No authorization type: a task whose auth was never set (none is stored).</summary>
+        None = -1,
     }
 
     //消息提示方式
@@ -296,7 +298,8 @@ namespace CommonLib
         wiState_Wait,
         wiState_Open,
         wiState_Com,
-        wiState_No
+        wiState_No,
+        wiState_Any                 // to-do (open) items of a user's work-item tree
     }
 
     // 业务记录状态1

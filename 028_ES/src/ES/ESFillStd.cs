@@ -44,7 +44,7 @@ namespace ES
         /// to A. DtName changes only on an exact match with the first part. DtFilter is rewritten
         /// even when only relaToReal is given.
         /// </summary>
-        internal void addBaseTable(string realToAlias = "", string relaToReal = "")
+        internal void dls(string realToAlias = "", string relaToReal = "")
         {
             if (string.IsNullOrEmpty(realToAlias)&&string.IsNullOrEmpty(relaToReal))
                 return;
@@ -518,7 +518,7 @@ namespace ES
         /// Holds the relation from the last successful getExpSpec; before that it is an empty
         /// relation.
         /// </summary>
-        internal ESType_RuleRelation hmd
+        internal ESType_RuleRelation Relation
         {
             get
             {
@@ -566,7 +566,7 @@ namespace ES
             // already renamed DtName.
             if(!String.IsNullOrEmpty(realToAlias))
             {
-                Ds.addBaseTable(realToAlias, relaToReal);
+                Ds.dls(realToAlias, relaToReal);
             }
             if(!String.IsNullOrEmpty(relaToReal))
             {
@@ -676,7 +676,7 @@ namespace ES
             return xe;
         }
 
-        internal String toXmlSpec()
+        internal String ToExportDesc()
         {
             var doc = new System.Xml.XmlDocument();
             var xe = toXml(doc);

@@ -64,7 +64,7 @@ namespace ES
             get { return valSet; }
         }
 
-        internal ESType_RuleRelation hme
+        internal ESType_RuleRelation Relation
         {
             get { return ruleRelation; }
         }
@@ -151,7 +151,7 @@ namespace ES
             }
         }
 
-        internal void dmr(CESTypeConnState connState, string dataDic = "",
+        internal void RuleRelation_(CESTypeConnState connState, string dataDic = "",
                                         string chgdFld = "")
         {
             cRuleQry RuleQry = new cRuleQry();
@@ -202,7 +202,7 @@ namespace ES
         {
             XmlElement xmlObj = xmlDoc.CreateElement("std");
 
-            xmlObj.SetAttribute("StdType", ((int)CESEnum_StdSetYpe.eStdFormControl).ToString());
+            xmlObj.SetAttribute("StdType", ((int)CESEnum_StdType.stdFormControl).ToString());
             xmlObj.SetAttribute("Name", Name);
             xmlObj.SetAttribute("otherCanDesign", (OtherCanDesign ? 1 : 0).ToString());
             xmlObj.SetAttribute("DTName", Ds.DtName);
@@ -216,15 +216,15 @@ namespace ES
             xmlObj.SetAttribute("SplitChar", SplitChar );
 
             // The value set is written only for eDef_Singlt data sets.
-            if (Ds.DsType == (int)ESEnum_StdDsType.eDef_Singlt)
+            if (Ds.DsType == 0)
             {
-                xmlObj.AppendChild(ValSet.dlu(xmlDoc));
+                xmlObj.AppendChild(ValSet.toXml(xmlDoc));
             }
 
             return xmlObj;
         }
 
-        internal string dms()
+        internal string ToExportDesc()
         {
             // A throwaway document only supplies the element; its outer XML is returned.
             XmlDocument xmldoc = new XmlDocument();

@@ -263,7 +263,7 @@ using System.Collections.Generic;
                     hasLock = idValue != "";
                     if (hasLock)
                     {
-                        hasLock = autoIdRepo.dlf(idScope, field.StdId, idValue);
+                        hasLock = autoIdRepo.checkUsedIn(idScope, field.StdId, idValue);
                     }
                     // A row whose current id passed the dlf check keeps it only when NewIdBindChg
                     // is set. Empty ids and rows that fail the check are always renumbered.
@@ -307,7 +307,7 @@ using System.Collections.Generic;
                                     }
                                 }
                                 // 添加用于匹配的关联数据
-                                autoIdRepo.dlg(field.StdId, bindValue, bindTo.PartId);
+                                autoIdRepo.setAutoIdStyle(field.StdId, bindValue.ToString(), bindTo.PartId);
                             }
                         }
                         // skip can only become true under NoBindNoId, so a row is numbered unless
@@ -349,7 +349,7 @@ using System.Collections.Generic;
                     boTable.Update2DB(-1, "rowId", "mark," + idFieldName);
                 }
                 // 更新内部缓存区
-                if (!string.IsNullOrEmpty(changedIds) && !autoIdRepo.dlh(field.StdId, changedIds))
+                if (!string.IsNullOrEmpty(changedIds) && !autoIdRepo.ReSetIdState(field.StdId, changedIds))
                 {
                     ThrowError(autoIdRepo.ErrInfo);
                 }
@@ -377,7 +377,7 @@ using System.Collections.Generic;
             bool inTrans = false;
             bool hasPics = false;
             ClearErr();
-            adc();
+            ResetMsgOp();
             try
             {
                 // acz runs before the transaction starts; its result decides whether pictures are
@@ -396,7 +396,7 @@ using System.Collections.Generic;
                 yr.Add(ruleKey, rules);
                 ExecRules(ref saveResult, rules, rtId, rcId, ref msg, kk, userId, wftId, wftName, true, false, Enum_DataIn.eDataInLocalDB, fileName, false);
                 // 更新缓存的规则
-                ade(yr);
+                PackDeletedRules(yr);
                 // Output values are copied, work items committed and the server notified only
                 // after the transaction commits. A failed commit returns false with the outputs
                 // untouched.
@@ -422,7 +422,7 @@ using System.Collections.Generic;
                             break;
                         }
                     }
-                    if (yv != CESEnum_IMesop.unknown)
+                    if (yv != CESEnum_IMesop.esopNone)
                     {
                         // 同步消息到服务端
                         cIMA.SendMsgNotify(st, yv);
@@ -436,9 +436,9 @@ using System.Collections.Generic;
                     if (hasPics)
                     {
                         // 上传图片
-                        zj.cbp();
+                        zj.ApplyDelete();
                         // 同步图片
-                        zj.cai();
+                        zj.EndBatch();
                     }
                 }
                 return ok;
@@ -518,7 +518,7 @@ using System.Collections.Generic;
                 // 转换字段
                 cRuleBaseRepo ruleRepo = new cRuleBaseRepo();
                 ruleRepo.Connect(st, "", "");
-                ruleRepo.aqw(rules);
+                ruleRepo._CheckUpdRtDataEncrypt(rules);
                 // 需要重新保存的单据标识
                 string reSaveIds = "";
                 foreach (cRuleBase rule in rules)
@@ -539,7 +539,7 @@ using System.Collections.Generic;
                     rs = null;
                     // New-document rules run only for unannounced or web logins. Every other rule
                     // type always runs.
-                    if (rule.RuleType != Enum_RuleType.eRuleNewWord || m_oConnState.loginInfo.loginType == CESEnum_LoginType.unannounced || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
+                    if (rule.RuleType != Enum_RuleType.eRuleNewWord || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                     {
                         if (!agent.alo(rule, dataIn, ref rs, ref reSaveIds, serverSide, isLocal))
                         {
@@ -553,7 +553,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewCase)
                             {
-                                ach(ref result, rs, rule, kk, userId, rcId, isLocal, recursive);
+                                Save2Excel(ref result, rs, rule, kk, userId, rcId, isLocal, recursive);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleUpd || rule.RuleType == Enum_RuleType.eRuleInsDetail)
                             {
@@ -569,7 +569,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewWord)
                             {
-                                aci(ref result, rs, rule, kk, isLocal);
+                                Save2Word(ref result, rs, rule, kk, isLocal);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleWebApiWriter)
                             {
@@ -793,7 +793,7 @@ using System.Collections.Generic;
             }
             ESTmpWordRepo wordRepo = new ESTmpWordRepo();
             wordRepo.Connect(st, "", "");
-            wordRepo.dcm(yn, rtId);
+            wordRepo.CreateTmpData(yn, rtId);
             ESRtTableRepo repo = new ESRtTableRepo();
             ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, false, false);
             if (tables == null)

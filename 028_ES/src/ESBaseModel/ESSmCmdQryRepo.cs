@@ -470,7 +470,7 @@ namespace ESBaseModel
             // The same ObjType value that GetAll filters on. Existence is checked on the pair
             // ObjType and ObjName; on a false result, MainTable's error is copied.
             MainTable.SetFldValue("ObjType", 3);
-            bool bOk = MainTable.Exist("ObjType,ObjName");
+            bool bOk = MainTable.CheckKeyUnique("ObjType,ObjName");
             if (!bOk)
             {
                 SetErr(MainTable.ErrInfo);
@@ -702,8 +702,8 @@ namespace ESBaseModel
             try
             {
                 //根据拆分符号分析短消息的内容.
-                string[] splitList = msg.Split(Pubfunc.SmPara_Sep[0]);
-                // Only the first character of SmPara_Sep splits. A command name followed by two
+                string[] splitList = msg.Split('#');
+                // Parts are split at '#', as in the SMS fill commands (ESSmCmdFillRepo). A command name followed by two
                 // values gives three parts, so paraNum is 2.
                 string cmdName = splitList[0];
                 if (string.IsNullOrEmpty(cmdName))
@@ -813,7 +813,7 @@ namespace ESBaseModel
                     Pubfunc.f_appItemToList(varName + ":" + varVal, ref inPutVarStr);
                 }
                 rA.InputVar = inPutVarStr;
-                IESRecordset rs = rA.ApplySimple(m_smCmd.QrySpec, 0, Enum_ApplyLvl.esApplyTab, "", "", "");
+                IESRecordset rs = rA.ApplySimple(m_smCmd.QrySpec, 0, 1, "", "", "");
 
                 //一个数据都没有的情况,直接放弃,当作返回.
                 if (rs.eof)

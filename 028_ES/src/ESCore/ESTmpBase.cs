@@ -252,7 +252,7 @@ namespace ESCore
                 // unique among the ES_Tmp rows behind the requested permissions.
                 objmap.Add(objid,rtid);
             }
-            cDataRef oRef = new cDataRef();
+            ESDataRef oRef = new ESDataRef();
             // References are recorded through the same database access object as the table
             // updates, so they commit or fail together with them.
             oRef.JoinTrans(m_oDba);
@@ -289,7 +289,7 @@ namespace ESCore
                     oRuleRcId.Dts = sDts;
                     oRuleRcId.JoinCond = sJoin ;
                     
-                    sExpRes = oRuleRcId.GetCompileString(m_oConnState, sUserName, sRoleName, true);
+                    sExpRes = oRuleRcId.GetSpecXml(m_oConnState, sUserName, sRoleName, true);
                     // An empty compile result counts as failure and throws. ES_Acl is only written
                     // after the loop, so none of this call's ACL changes reach the database.
                     if (string.IsNullOrEmpty(sExpRes))
@@ -302,7 +302,7 @@ namespace ESCore
 
                     // The reference is keyed by the permission's AuthId as text and also carries
                     // the object's RtId.
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInCustomQry, iAuthId.ToString(), oRuleRcId.Rela.RelaRtts, oRuleRcId.Rela.RelaRtfs, oRuleRcId.Rela.RelaDataTables, oRuleRcId.Rela.RelaDataFields, rtId);                   
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInCustomQry, iAuthId.ToString(), oRuleRcId.Rela.RelaRtts, oRuleRcId.Rela.RelaRtfs, oRuleRcId.Rela.RelaDataTables, oRuleRcId.Rela.RelaDataFields, rtId);                   
                 }
             }
             // Only the four expression columns are written. The rights flags in ES_Acl are left as
@@ -343,7 +343,7 @@ namespace ESCore
             if (MainTable.RecordNum == 0)
                 return;
 
-            cDataRef oRef = new cDataRef();
+            ESDataRef oRef = new ESDataRef();
             oRef.JoinTrans(m_oDba);
             // One instance serves every row and all three expression kinds. Usage, FilterCond, Dts
             // and JoinCond are all set again before each compile so no value carries over from the
@@ -375,7 +375,7 @@ namespace ESCore
                     oRuleChgState.FilterCond = sFilter;
                     oRuleChgState.Dts = sDts;
                     oRuleChgState.JoinCond = sJoin;
-                    sExpRes = oRuleChgState.GetCompileString(m_oConnState,sUserName,sRoleName);
+                    sExpRes = oRuleChgState._MakeRowForRuleSpec(m_oConnState,sUserName,sRoleName);
                     if (string.IsNullOrEmpty(sExpRes))
                         ThrowError(oRuleChgState.ErrInfo);
 
@@ -387,7 +387,7 @@ namespace ESCore
                     // DependDate records whether the compiled expression depends on time: 1 if it
                     // does, 0 if not.
                     MainTable.SetFldValue("LockDependDate", oRuleChgState.TimeRelated ? 1 : 0, j);
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInLockExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInLockExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
                 }
 
                 if (MainTable.GetFldValue<int>("IfLockDeleteByExp", j) == 1)
@@ -399,7 +399,7 @@ namespace ESCore
                     oRuleChgState.FilterCond = sFilter;
                     oRuleChgState.Dts = sDts;
                     oRuleChgState.JoinCond = sJoin;
-                    sExpRes = oRuleChgState.GetCompileString(m_oConnState, sUserName, sRoleName);
+                    sExpRes = oRuleChgState._MakeRowForRuleSpec(m_oConnState, sUserName, sRoleName);
                     if (string.IsNullOrEmpty(sExpRes))
                         ThrowError(oRuleChgState.ErrInfo);
                     MainTable.SetFldValue("LockDeleteExpText", oRuleChgState.FilterCond, j);
@@ -407,7 +407,7 @@ namespace ESCore
                     MainTable.SetFldValue("LockDeleteDts", oRuleChgState.Dts, j);
                     MainTable.SetFldValue("LockDeleteExpSpec", sExpRes, j);
                     MainTable.SetFldValue("LockDeleteDependDate", oRuleChgState.TimeRelated ? 1 : 0, j);
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInLockDeleteExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
                 }
 
                 if (MainTable.GetFldValue<int>("IfHidByExp", j) == 1)
@@ -419,7 +419,7 @@ namespace ESCore
                     oRuleChgState.FilterCond = sFilter;
                     oRuleChgState.Dts = sDts;
                     oRuleChgState.JoinCond = sJoin;
-                    sExpRes = oRuleChgState.GetCompileString(m_oConnState, sUserName, sRoleName);
+                    sExpRes = oRuleChgState._MakeRowForRuleSpec(m_oConnState, sUserName, sRoleName);
                     if (string.IsNullOrEmpty(sExpRes))
                         ThrowError(oRuleChgState.ErrInfo);
                     MainTable.SetFldValue("HidExpText", oRuleChgState.FilterCond, j);
@@ -427,7 +427,7 @@ namespace ESCore
                     MainTable.SetFldValue("HidDts", oRuleChgState.Dts, j);                    
                     MainTable.SetFldValue("HidExpSpec", sExpRes, j);
                     MainTable.SetFldValue("HidDependDate", oRuleChgState.TimeRelated ? 1 : 0, j);
-                    oRef.SetReference(Enum_DataRef_RefType.eRefInHidExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
+                    oRef.SetDataRef(Enum_DataRef_RefType.eRefInHidExp, rtId, oRuleChgState.Rela.RelaRtts, oRuleChgState.Rela.RelaRtfs, oRuleChgState.Rela.RelaDataTables, oRuleChgState.Rela.RelaDataFields);
                 }
             }
 

@@ -33,7 +33,7 @@ using Newtonsoft.Json;
 
                 // picSize holds width and height separated by a backslash, such as "300\200".
                 // int.Parse below throws if either part is not a whole number.
-                Pubfunc.SplitStr(picSize, "\\", out strw, out strh);
+                Pubfunc.SplitStr(picSize, "\\", ref strw, ref strh);
 
                 // For QR codes each side takes the larger of the requested value and 258, then
                 // both shrink to the smaller side so the image stays square. For example "300\200"
@@ -76,7 +76,7 @@ using Newtonsoft.Json;
             int ii = 0;
             BOTable rsBll = rttOfFld.GetBOTable();
             rsBll.Connect(localDba);
-            ESRtTables rtss = abx(repId);
+            ESRtTables rtss = GetRtTables(repId);
             while (!rsOfPara.eof)
             {
                 isValid = true;
@@ -168,7 +168,7 @@ using Newtonsoft.Json;
                     // not outlive its data.
                     recNo = rsOfPara.get_fieldsInt("rn", 0);
                     colNo = rsOfPara.get_fieldsInt("cn", 0);
-                    findRnCnOfAPara(styleOfTab, fieldOfRtFld, recNo, colNo, out rn, out cn);
+                    acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -205,7 +205,7 @@ using Newtonsoft.Json;
                 // case_pic store.
                 fileName = repId + "_" + no + "_" + (Pubfunc.GetRndName().Replace(" ", "_") + ii.ToString());
                 filea = dir + System.IO.Path.DirectorySeparatorChar + fileName + ".png";
-                filea = Pubfunc.GetPathNotRepeat(filea, out fileName);
+                filea = Pubfunc.GetPathNotRepeat(filea, ref fileName);
                 barCodeHelper.EncodeAndSaveFile(barCodeInfo, barCode.CodeType, picWidth, picHeight, barCode.HasLogo,
                     barCode.LogoPath, filea, barCode.PureBarcode, barCode.TextStyle, ((int)barCode.ErrorCorrectionLevel), barCode.ProtectiveStrip);
 
@@ -217,7 +217,7 @@ using Newtonsoft.Json;
                 barCodeInfo = "";
                 recNo = rsOfPara.get_fieldsInt("rn", 0);
                 colNo = rsOfPara.get_fieldsInt("cn", 0);
-                findRnCnOfAPara(styleOfTab, fieldOfRtFld, recNo, colNo, out rn, out cn);
+                acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                 //delete from pic table before update or insert
                 tab.ClearFilter();
@@ -277,13 +277,13 @@ using Newtonsoft.Json;
         /// <summary>
         /// Records one existing picture file for field rtfId on every row of table rttId in case
         /// kk. The field gets fileName, and case_pic gets an entry at the cell given by
-        /// findRnCnOfAPara. Exceptions are reported through SetErr and a false result.
+        /// acv. Exceptions are reported through SetErr and a false result.
         /// </summary>
         public bool InsertPicToLocalDB(String kk, String rtId, int rttId, int rtfId,
             String fileName, String path, int w = 102, int h = 126)
         {
             ClearErr();
-            ESRtTables rts = abx(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTable rt = rts.ItemById(rttId);
             ESRtField rtf = rt.Fields.ItemById(rtfId);
             String sql = "";
@@ -302,13 +302,13 @@ using Newtonsoft.Json;
                     if (fd.BindRtfId != 0)
                     {
                         Pubfunc.f_appItemToList(string.Format("T{0}.F{1} as F{1}", 
-                            fd.BindRttId, fd.BindRtfId), ref flds, ",", alreadyCommaSplited: false);
+                            fd.BindRttId, fd.BindRtfId), ref flds, ",", false);
                         if (fd.BindRttId != rt.Id)
                         {
 
-                            Pubfunc.f_appItemToList(string.Format(@"T{0}", fd.BindRttId), ref tbls, ",", alreadyCommaSplited: false);
+                            Pubfunc.f_appItemToList(string.Format(@"T{0}", fd.BindRttId), ref tbls, ",", false);
                             string oldCriteria = criteria;
-                            Pubfunc.f_appItemToList(string.Format(@"T{0}.kk=?", fd.BindRttId), ref criteria, " and ", alreadyCommaSplited: false);
+                            Pubfunc.f_appItemToList(string.Format(@"T{0}.kk=?", fd.BindRttId), ref criteria, " and ", false);
                             // The ? marks are positional, so the parameter count must match the
                             // number of kk conditions. A parameter is added only when the
                             // condition was actually appended, so a table bound twice adds
@@ -335,7 +335,7 @@ using Newtonsoft.Json;
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
 
-                    findRnCnOfAPara(rt.Style, rtf, recNo, colNo, out rn, out cn);
+                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -402,7 +402,7 @@ using Newtonsoft.Json;
         public bool DeletePicFromLocalDB(String kk, String rtId, int rttId, int rtfId, string replaceStr="")
         {
             ClearErr();
-            ESRtTables rts = abx(rtId);
+            ESRtTables rts = GetRtTables(rtId);
             ESRtTable rt = rts.ItemById(rttId);
             ESRtField rtf = rt.Fields.ItemById(rtfId);
             String sql = "";
@@ -430,7 +430,7 @@ using Newtonsoft.Json;
                 {
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
-                    findRnCnOfAPara(rt.Style, rtf, recNo, colNo, out rn, out cn);
+                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     tab.ClearFilter();
                     tab.SetFilter("kk", kk);
@@ -594,7 +594,7 @@ using Newtonsoft.Json;
             {
                 ClearErr();
                 // Errors come back as an empty path with the error set.
-                this.zj.cbr(kk, no, out dir, isFromNo,false);
+                this.zj.cbr(kk, no, ref dir, isFromNo, false);
                 return dir;
             }
             catch (Exception e)
@@ -668,3 +668,9 @@ using Newtonsoft.Json;
 
     }
 
+
+    /// <summary>Ids of the built-in barcode standards (ES_FillStd.BuiltInId): webLink encodes its bound values as a web link.</summary>
+    public enum CESEnum_SysBarCodeType
+    {
+        webLink = 1,
+    }

@@ -117,7 +117,7 @@ namespace ESCore3
                 return true;
             }
 
-            if(this.DelPwdType == CESEnum_PwdType.MD5)
+            if(this.DelPwdType == CESEnum_PwdType.IsMd5)
             {
                 return DelPwd.Equals(Pubfunc.MD5_Str(inputPwd), StringComparison.CurrentCultureIgnoreCase);
             }
@@ -189,11 +189,11 @@ namespace ESCore3
 
             int fldLen = 500;
 
-            this.AddFldInMain("Id", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, true);
-            this.AddFldInMain("TmpProtectPwd", ESDataTypes.Str, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", fldLen, false);
-            this.AddFldInMain("DelTmpNeedPwd", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, false);
-            this.AddFldInMain("DelTmpDataNeedPwd", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, false);
-            this.AddFldInMain("AllowUnprotect", ESDataTypes.Int, this.GetDisplayName(BOSet.Enum_DispName.ES_HomeInfo_Id), "", 0, false);
+            this.AddFldInMain("Id", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true);
+            this.AddFldInMain("TmpProtectPwd", ESDataTypes.Str, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", fldLen, false);
+            this.AddFldInMain("DelTmpNeedPwd", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false);
+            this.AddFldInMain("DelTmpDataNeedPwd", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false);
+            this.AddFldInMain("AllowUnprotect", ESDataTypes.Int, this.GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false);
 
             this.AddFldInMain("DelAppNeedPwd", ESDataTypes.Int, "", "", 0, false);
             this.AddFldInMain("DelPwd", ESDataTypes.Str, "", "", 500, false);
@@ -318,7 +318,7 @@ namespace ESCore3
             catch (System.Exception e)
             {
                 this.SetErr(e);
-                this.SetErr((int)Enum_MsgId.fail_to_save, CESEnum_ErrType.BOSet, e.Message);
+                this.SetErr((int)Enum_MsgId.fail_to_save, CESEnum_ErrType.ProgramErr, e.Message);
                 return false;
             }
             finally

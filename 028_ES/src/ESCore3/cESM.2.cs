@@ -46,7 +46,7 @@ using System.Security.Cryptography;
                     {
                         // Only created tables get a table object. The Created check at the start
                         // of the sheet loop keeps the dictionary lookup below from missing.
-                        x = table.crj(dba.DBMSType);
+                        x = table.GetExcuBOTable(dba.DBMSType);
                         x.JoinTrans(this);
                         rttName2BO.Add(table.Name, x);
                     }
@@ -183,7 +183,7 @@ using System.Security.Cryptography;
                     rc.Filler = operId;
                     rc.State = 1;
 
-                    if (!rcR.rz(ref rc))
+                    if (!rcR.AddCase(ref rc))
                     {
                         ThrowError(rcR.ErrInfo);
                     }
@@ -322,7 +322,7 @@ using System.Security.Cryptography;
 
                 // Renames are applied after the save and inside the same transaction, so a failure
                 // here undoes the save as well.
-                if (modifyField) zv(dt.Name, oldName, strModifiedFlds, 0, "", 0, "");
+                if (modifyField) RedefineRules(dt.Name, oldName, strModifiedFlds, 0, "", 0, "");
 
                 return CommitTrans(ref transPending);
             }
@@ -515,7 +515,7 @@ using System.Security.Cryptography;
                     wiR.Connect(m_oConnState);
                     // The work item call may set ifReadOnly. Without a work item, the caller's
                     // value is used.
-                    if (!wiR.hiz(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
+                    if (!wiR.validWiOpen(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
                     {
                         ThrowError(wiR.ErrInfo);
                     }
@@ -530,10 +530,7 @@ using System.Security.Cryptography;
                 int state = 0;
                 cRepCaseRepo rcR = new cRepCaseRepo();
                 rcR.Connect(m_oConnState);
-                if (!rcR.CheckState(rcId, ref userLogin, ref lastModTime, ref thisMayBeLocked, ref userName, ref userId, ref offLine, ref locked, ref state))
-                {
-                    ThrowError(rcR.ErrInfo);
-                }
+                rcR.CheckState(rcId, ref userLogin, ref lastModTime, ref thisMayBeLocked, ref userName, ref userId, ref offLine, ref locked, ref state);
                 if (!readOnly)
                 {
                     // Editing is only allowed offline or through a work item.
@@ -572,7 +569,7 @@ using System.Security.Cryptography;
             {
                 ESUserRepo o = new ESUserRepo();
                 o.Connect(m_oConnState);
-                if (!o.efc(f.ScopeOfFpMatch, f.RtnTypeOnFpMatched, f.FldMeanForFpMatch, newCase, wiId, v, ref userIds, ref userTmps))
+                if (!o.getLoginUserList(f.ScopeOfFpMatch, f.RtnTypeOnFpMatched, f.FldMeanForFpMatch, newCase, wiId, v, ref userIds, ref userTmps))
                 {
                     SetErr(o.ErrInfo);
                     return false;
@@ -590,8 +587,8 @@ using System.Security.Cryptography;
         public bool GetFpTmpFromCase(ESRtField f, ref string showContents, ref string fpTemplates)
         {
             // The method returns false before the error state is cleared when templates do not
-            // come from a case field.
-            if (f.FpTmpSource != (int)CESEnum_FpTmpSource.RepCaseField)
+            // come from a case field (FpTmpSource 1: FpTmpTable/FpTmpFld, as ESRtField writes them).
+            if (f.FpTmpSource != 1)
             {
                 return false;
             }
@@ -620,7 +617,7 @@ using System.Security.Cryptography;
                 {
                     // The binary field supplies the template table and column. Any other field is
                     // the display column.
-                    if (irs.get_fieldsInt("BaseType") == (int)CESEnum_BaseType.esBaseTypeBinary)
+                    if (irs.get_fieldsInt("BaseType") == (int)CESEnum_BaseType.esBaseTypeFpTmp)
                     {
                         tn = irs.get_fieldsText("tabRealName");
                         fn = irs.get_fieldsText("fldRealName");
@@ -698,9 +695,9 @@ using System.Security.Cryptography;
                 // 如果模板与表格关系变了，需要重新生成模板的条码配置属性
                 if (ym.afi != rtId || ym.afo != tId)
                 {
-                    abg(rtId, tId);
+                    SetLockAndHiddenInf(rtId, tId);
                 }
-                ESRtTables rtts = abx(rtId);
+                ESRtTables rtts = GetRtTables(rtId);
 
                 // The input is ";"-separated entries of "table:fields". Unknown tables, and tables
                 // with id 0, are skipped.
@@ -750,7 +747,7 @@ using System.Security.Cryptography;
                     flds_ = flds.Split(new string[] { "||" }, StringSplitOptions.RemoveEmptyEntries);
 
                     //获取有special head 的报表表格ID串
-                    rtts = abx(rtId);
+                    rtts = GetRtTables(rtId);
                     string T_ids = "";
                     foreach (ESRtTable rtt in rtts)
                     {

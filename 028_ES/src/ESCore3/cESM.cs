@@ -124,7 +124,7 @@ using CLDBCommon;
                 // Mode 2 never looks up an existing case; an empty query also skips the lookup.
                 if (linkMode != 2 && !string.IsNullOrEmpty(linkSql))
                 {
-                    oRs = m_oDba.ExecQuery(linkSql, (object)oParams, (string)null);
+                    oRs = m_oDba.ExecQuery(linkSql, oParams, null);
                     // No matching case still counts as success, and rcId, wiId, hasWi, locked and
                     // lstFiller keep their incoming values.
                     if (oRs.eof)
@@ -188,7 +188,7 @@ using CLDBCommon;
             try
             {
                 ClearErr();
-                oRs = m_oDba.ExecQuery(sql, (object)oParams, (string)null);
+                oRs = m_oDba.ExecQuery(sql, oParams, null);
                 if (oRs.eof)
                 {
                     return false;
@@ -249,7 +249,7 @@ using CLDBCommon;
                     oTask = oWf.Tasks.ItemById(int.Parse(arrId[i]));
                     // Steps with no authorization type get no Task element; if all are skipped,
                     // nextWfts stays "".
-                    if (oTask.Auth.AuthType!=CESEnum_wfAuthType. None)
+                    if (oTask.Auth.AuthType!=CESEnum_wfAuthType.None)
                     {
                         usersInTasks = "";
                         // GetSubParInfoBy_UserDept appends to these, so they must be reset for
@@ -265,7 +265,7 @@ using CLDBCommon;
                         }
                         else
                         {
-                            yt.gzc(yj, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
+                            yt._GetTaskUsers(yj, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
                         }
                         foreach (CESType_wftAuthScope oScope in oTask.Auth.Scopes)
                         {
@@ -372,7 +372,7 @@ using CLDBCommon;
         {
             cWorkItemRepo repo = new cWorkItemRepo();
             repo.Connect(m_oConnState, "", "");
-            return repo.hja(tId, wiIds, userId, ref rcId, order);
+            return repo.getOneTodoWorkItem(tId, wiIds, userId, ref rcId, order);
         }
 
         /// <summary>
@@ -401,7 +401,7 @@ using CLDBCommon;
             adb();
             try
             {
-                cWorkItem oWi = yt.hah(wiId);
+                cWorkItem oWi = yt.GetWorkItem(wiId);
                 // Raises error 35520 when the work item may not be sent back.
                 if (!oWi.CanReturn)
                 {
@@ -427,13 +427,13 @@ using CLDBCommon;
                     ESStdAutoIdRepo repo = new ESStdAutoIdRepo();
                     repo.JoinTrans(this);
                     repo.FreeUsed_(m_oDba, "", delIds);
-                    adi(delIds, m_oDba);
+                    delSmQSend(delIds, m_oDba);
                 }
                 // newWiId is empty when no earlier work item was rebuilt, and then no one is
                 // notified.
                 if (!string.IsNullOrEmpty(newWiId))
                 {
-                    oWi = yt.hah(newWiId);
+                    oWi = yt.GetWorkItem(newWiId);
 
                     //撤退的时候发送消息
                     cWorkflowRepo repo = new cWorkflowRepo();
@@ -449,7 +449,7 @@ using CLDBCommon;
                         string sql = " select UserId from ES_WiTodo_Done where WiId=?";
                         cESParams oParams = new cESParams();
                         DBHelper.SetCol(ref oParams, "WiId", newWiId);
-                        IESRecordset oRs = m_oDba.ExecQuery(sql, (object)(oParams), (string)null);
+                        IESRecordset oRs = m_oDba.ExecQuery(sql, oParams, null);
                         using (oRs)
                         {
                             while (!oRs.eof)
@@ -458,20 +458,20 @@ using CLDBCommon;
                                 oRs.MoveNext();
                             }
                         }
-                        oWi.hgy = receiUserIds;
+                        oWi.toId = receiUserIds;
                         yt._CreateWi_Notice(yj, oTask, ref oWi, kk, oWi.Desc, null, null,null,null,CESEnum_ImQSourceType.wfBack);
                     }
                 }
-                ade(yr);
-                zj.caf(picsToDel, false, "", CESEnum_PicOrLink.none);
+                PackDeletedRules(yr);
+                zj.AddDelCases(picsToDel, false, "", CESEnum_PicOrLink.none);
 
                 if (CommitTrans(ref inTrans))
                 {
                     //事务提交后才处理图片
                     if (bSendPic)
                     {
-                        zj.cbp();
-                        zj.cai();
+                        zj.ApplyDelete();
+                        zj.EndBatch();
                     }
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopUntreadWi);
                     // Skipped while dba.inTrans is set; BatchBackWorkItem makes its own aex call
@@ -535,8 +535,8 @@ using CLDBCommon;
                 string tName = oWi.TName;
                 string strTp = rtId;
                 string eventId = "8";
-                cRules oRule = abz(strTp, eventId, tId);
-                abu(oRule, rtId, rcId, ref delIds, ref saveResult, kk, yj.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
+                cRules oRule = GetCachedRules(strTp, eventId, tId);
+                ExecRules(oRule, rtId, rcId, ref delIds, ref saveResult, kk, yj.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
             }
             if (!string.IsNullOrEmpty(picIds))
             {
@@ -547,7 +547,7 @@ using CLDBCommon;
                     // arguments.
                     if (rc != firstWiId)
                     {
-                        adg(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
+                        reverseCommit(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
                     }
                 }
             }
@@ -556,14 +556,14 @@ using CLDBCommon;
                 string[] arr = delPics.Split(',');
                 foreach (string rc in arr)
                 {
-                    adg(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
+                    reverseCommit(rc, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, false, "");
                     // Work items from delPics are also recorded in rcIds.
                     Pubfunc.f_appItemToList(rc, ref rcIds, ",", false);
                 }
             }
             if (!string.IsNullOrEmpty(firstWiId))
             {
-                adg(firstWiId, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, true, kk);
+                reverseCommit(firstWiId, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, true, kk);
                 // Sending back to the starter repeats from the rebuilt item until gyt gives no
                 // earlier one. The recursive call overwrites firstWiId only when it finds one, so
                 // newWiId ends as the earliest work item reached. Only gyt ends the recursion.
@@ -587,8 +587,8 @@ using CLDBCommon;
         private void RestoreSavedData(string rtId, string rcId, string kk, string firstWiId, int wfTId = 0)
         {
             // yq is the shared table list; it is replaced here and read by the loop below.
-            yq = abx(rtId);
-            abg(rtId, wfTId);
+            yq = GetRtTables(rtId);
+            SetLockAndHiddenInf(rtId, wfTId);
             bool copyPic = false;
             bool copyRelation = false;
             bool copyData = false;
@@ -601,18 +601,18 @@ using CLDBCommon;
                 typeId = ym.afj;
                 if (copyPic)
                 {
-                    zj.cao(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
+                    zj.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
                 }
                 if (copyRelation)
                 {
-                    zj.cao(CESEnum_PicOrLink.eLink, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
+                    zj.CaseSave(CESEnum_PicOrLink.eLink, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
                 }
             }
 
             string wTasks = "";
             cWorkflowRepo repo = new cWorkflowRepo();
             repo.Connect(m_oDba);
-            wTasks = repo.hgg(wfTId, rtId);
+            wTasks = repo.GetDelDataFldIds(wfTId, rtId);
             // Only tables with Created set get their data restored; fields collected by the
             // picture and link copies is passed to each.
             foreach (ESRtTable rt in yq)
@@ -639,7 +639,7 @@ using CLDBCommon;
         {
             ada();
             adb();
-            abt();
+            EnsureRuleAgent();
             ClearErr();
             // 0 means the current user.
             int uId = userId;
@@ -662,15 +662,15 @@ using CLDBCommon;
                 cWorkItemRepo iRepo = new cWorkItemRepo();
                 iRepo.Connect(m_oDba);
                 // The step id of the first work item is used for the whole batch.
-                cWorkItem oWi = iRepo.hib(arrId[0]);
+                cWorkItem oWi = iRepo.getWorkItem(arrId[0]);
                 if (oWi == null)
                 {
                     ThrowError(iRepo.ErrInfo);
                 }
                 int tId = oWi.TId;
-                aba(rtId, uId, tId, false);
+                InitLockAndHiddenInf(rtId, uId, tId, false);
                 yn.dgs();
-                yq = abx(rtId);
+                yq = GetRtTables(rtId);
                 List<cy> flds = abm(rtId, ym.afj, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
@@ -735,7 +735,7 @@ using CLDBCommon;
                     {
                         return false;
                     }
-                    aeu(CESEnum_SyncQueueOp.Bak, st.db, rtId, arrrcId[i], arrId[i], datas, "", false, tId, "");
+                    InsertSyncQueue(CESEnum_SyncQueueOp.Bak, st.db, rtId, arrrcId[i], arrId[i], datas, "", false, tId, "");
                 }
                 succeeded = CommitTrans(ref inTrans);
                 aex(picsToDel, "", delIds + "," + picsToDel);
@@ -778,7 +778,7 @@ using CLDBCommon;
             {
                 BeginTrans(ref inTrans);
                 // A failed release throws, so nothing is committed.
-                if (!yt.hai(wiId))
+                if (!yt.ReleaseWorkitem(wiId))
                 {
                     ThrowError(yt.ErrInfo);
                 }
@@ -810,11 +810,8 @@ using CLDBCommon;
                 repo.JoinTrans(this);
                 BeginTrans(ref inTrans);
                 bool exists = false;
-                if (!repo.hfs(rtId, ref exists))
-                {
-                    ThrowError(repo.ErrInfo);
-                }
-                // The version bump and sk run only when hfs reports that a workflow exists for
+                exists = repo.HasWorkflow(rtId, false);
+                // The version bump and sk run only when HasWorkflow reports that a workflow exists for
                 // rtId.
                 if (exists)
                 {
@@ -899,7 +896,7 @@ using CLDBCommon;
                 DBHelper.SetCol(ref oParams, "refType", 15, ESDataTypes.Integer, false, null, false, -1);
                 DBHelper.SetCol(ref oParams, "rtId", rtId, ESDataTypes.Varchar, false, null, false, -1);
                 IESRecordset oRs = null;
-                oRs = m_oDba.ExecQuery(sql, (object)(oParams), (string)null);
+                oRs = m_oDba.ExecQuery(sql, oParams, null);
 
                 string rt = "";
                 while (!oRs.eof)

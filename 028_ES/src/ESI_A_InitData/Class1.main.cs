@@ -20,7 +20,7 @@ using ESCore;
 		{
 			bool flag = false;
 			this.ClearErr();
-			this.adc();
+			this.ResetMsgOp();
 			// A zero user id on the instance is replaced by the caller's userId, so callers
 			// without a session must pass one.
 			bool flag2 = this.yj.UserId == 0;
@@ -744,7 +744,7 @@ using ESCore;
 								a_rs.MoveNext();
 							}
 						}
-						this.aba(attribute, this.st.loginInfo.userId, num, false);
+						this.InitLockAndHiddenInf(attribute, this.st.loginInfo.userId, num, false);
 						this.zn = new cTmpRepo();
 						this.zn.JoinTrans(this);
 						this.zm = this.zn.GetOne_Local(eSRtTable.RtId, this.m_sLocalDbKey);
@@ -801,7 +801,7 @@ using ESCore;
 								}
 							}
 							bool flag63 = this.CommitTrans(ref flag);
-							if (this.yv != CESEnum_IMesop.esimeNone)
+							if (this.yv != CESEnum_IMesop.esopNone)
 							{
 								cIMA.SendMsgNotify(this.st, this.yv);
 							}
@@ -868,11 +868,11 @@ using ESCore;
 			cTmpRepo.Connect(this.m_oConnState, "", "");
 			cTmpRepo.PrepareLocalTemplate(this.yn, rtId);
 			this.ada();
-			this.abt();
+			this.EnsureRuleAgent();
 			this.yn.dgs();
 			this.ym.afi = rtId;
-			this.abf();
-			this.yq = this.abx(rtId);
+			this.SaveLockAndHiddenInf();
+			this.yq = this.GetRtTables(rtId);
 			string[] array = wiIds.Split(new char[]
 			{
 				','
@@ -910,7 +910,7 @@ using ESCore;
 				Pubfunc.f_appItemToList(saveResult.newNormalWiIds, ref wiIds, ",", false);
 				Pubfunc.f_appItemToList(saveResult.ReSaveRcIds, ref ruleNewCaseRcIds, ",", false);
 			}
-			this.ade(this.yr);
+			this.PackDeletedRules(this.yr);
 			// Data-writer work items are committed only when workflow rights were checked.
 			bool flag3 = !skipCheckWorkFlowRights && !this.CommitDataWriterWorkItems(ref wiIds, false, false, null);
 			if (flag3)

@@ -10,8 +10,8 @@ namespace WCFServiceWebRole1.ESData
         #region ■■■ Constructor
 
 
-        PubRepo m_oPub = new PubRepo();
-        ESDataRepo m_oSub = new ESDataRepo();
+        ESDataRef m_oPub = new ESDataRef();
+        ESDataRef m_oSub = new ESDataRef();
 
         protected override void Init_()
         {
@@ -122,7 +122,7 @@ namespace WCFServiceWebRole1.ESData
             if (!string.IsNullOrEmpty(oStd2BarCode.LogoName))
             {
                 // The logo is read only when a logo file name is stored. Its source value becomes
-                // LogoPath, meaning the image location under ImageTempPath.
+                // LogoPath, meaning the image location under SourceFilePath.
                 string logo = MainTable.GetFldSource("LogoImgData", iRowNo).ToString();
                 if (!string.IsNullOrEmpty(logo))
                 {
@@ -308,7 +308,7 @@ namespace WCFServiceWebRole1.ESData
                     // On update, data references are refreshed through m_oSub, which shares this
                     // connection's transaction (see Connect). A failure returns before
                     // CommitTrans, so the update is never committed.
-                    if (!m_oSub.RefreshDataRef(Enum_DataRef_RefType.eRefInFillStd, oStd.Id.ToString()))
+                    if (!m_oSub.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, oStd.Id.ToString()))
                     {
                         SetErr(m_oSub.ErrInfo);
                         return false;
@@ -320,7 +320,7 @@ namespace WCFServiceWebRole1.ESData
                 // AfterSave runs only once the commit has succeeded.
                 if (bSaveMain)
                 {
-                    oStd.AfterSave();
+                    oStd.__n280381b4c8703632d91e387f();
                 }
                 return bSaveMain;
             }
@@ -363,13 +363,13 @@ namespace WCFServiceWebRole1.ESData
             MainTable.SetFilter("StdId", id);
 
             // Images are unpacked into the working directory, so it must exist before it is set as
-            // ImageTempPath.
+            // SourceFilePath.
             string unZipPath = DBHelper.GetKKWkDir(m_oConnState, "");
             if (!string.IsNullOrEmpty(unZipPath))
             {
                 if (!System.IO.Directory.Exists(unZipPath))
                     System.IO.Directory.CreateDirectory(unZipPath);
-                MainTable.ImageTempPath = unZipPath;
+                MainTable.SourceFilePath = unZipPath;
             }
 
             if (!GetOne(false, "", "", true)) return null;
@@ -391,7 +391,7 @@ namespace WCFServiceWebRole1.ESData
             {
                 if (!System.IO.Directory.Exists(unZipPath))
                     System.IO.Directory.CreateDirectory(unZipPath);
-                MainTable.ImageTempPath = unZipPath;
+                MainTable.SourceFilePath = unZipPath;
             }
 
             bool bRet = GetOne(false, "", "", true);
@@ -497,7 +497,7 @@ namespace WCFServiceWebRole1.ESData
             {
                 ESStdClassRepo oClassRepo = new ESStdClassRepo();
                 oClassRepo.Connect(m_oConnState);
-                oStd.ClassId = oClassRepo.GetClassIdOfOnePath(oStd.ClassFullName, CESEnum_StdType.std2dBarcode);
+                oStd.ClassId = oClassRepo.GetIdByFullName(oStd.ClassFullName, CESEnum_StdType.std2dBarcode);
             }
 
             oStd.PureBarcode = Pubfunc.getNodeAttr(oEl, "PureBarcode", 0) == 1;
@@ -551,7 +551,7 @@ namespace WCFServiceWebRole1.ESData
                 {
                     if (!System.IO.Directory.Exists(unZipPath))
                         System.IO.Directory.CreateDirectory(unZipPath);
-                    MainTable.ImageTempPath = unZipPath;
+                    MainTable.SourceFilePath = unZipPath;
                 }
 
                 // The first query loads only templates that others may edit.
@@ -585,7 +585,7 @@ namespace WCFServiceWebRole1.ESData
             }
         }
 
-        internal ESStd2dBarCodes GetList(string ids)
+        internal ESStd2dBarCodes GetByIds(string ids)
         {
             ClearValuesAndFilter();
             ESStd2dBarCodes oList2dBarCode = new ESStd2dBarCodes();

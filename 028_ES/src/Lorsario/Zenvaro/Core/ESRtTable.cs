@@ -103,6 +103,10 @@ namespace Lorsario.Zenvaro.Core
         {
             get { return DT.RefName(true); }
         }
+        /// <summary>The RefName column of the table's view row, as read.</summary>
+        internal string DbRefName = "";
+        /// <summary>SupportTrans of the table's view row: the useTrans its BOTable writes pass on.</summary>
+        internal int SupportTrans;
         public bool Created
         {
             get { return DT.Created; }
@@ -142,6 +146,8 @@ namespace Lorsario.Zenvaro.Core
 
         public List<ESAttchField> AttchFields = new List<ESAttchField>();
         internal string _attchFlds = "";
+        /// <summary>The user's authority data on the table (cTmpRepo.GetUserAuthData_), as XML.</summary>
+        public string AuthData = "";
         public string HiddenFlds = "";
 		public string HiddenFldsOnWorkbench = "";
         //在分析工作台上，出去隐藏字段后，报表字段，附件字段，表页签的先后顺序
@@ -368,7 +374,7 @@ namespace Lorsario.Zenvaro.Core
             bool bChanged = false;
             foreach (ESRtField _fld in Fields)
             {
-                if (_fld.IsPk || _fld._fld_0.IsPk_0)
+                if (_fld.IsPk || _fld._DBField.IsPk_0)
                 {
                     if (_fld.IsPk)
                     {
@@ -377,7 +383,7 @@ namespace Lorsario.Zenvaro.Core
                     // A table counts as changed when a field gains or loses its key flag, or a key
                     // field's InnerType differs from InnerType_0. A table not yet created never
                     // reports a change, and pkflds is only written when a change is found.
-                    if (!(_fld.IsPk && _fld._fld_0.IsPk_0) || _fld.InnerType != _fld._fld_0.InnerType_0)
+                    if (!(_fld.IsPk && _fld._DBField.IsPk_0) || _fld.InnerType != _fld._DBField.InnerType_0)
                     {
                         bChanged = true;
                     }
@@ -921,7 +927,7 @@ namespace Lorsario.Zenvaro.Core
                 tableNode.SetAttribute("IfReadOnly", DT.ReadOnly ? "1" : "0");
                 tableNode.SetAttribute("Id", DT.Id.ToString());
 
-                root.AppendChild(Fields.xmlFieldNode(xmlDoc));
+                root.AppendChild(Fields.GetXml(xmlDoc));
 
                 if (this.AttchFields.Count > 0)
                 {
@@ -929,7 +935,7 @@ namespace Lorsario.Zenvaro.Core
 
                     foreach (ESAttchField _fld in this.AttchFields)
                     {
-                        attchNode.AppendChild(_fld.toXmlNode(xmlDoc, this));
+                        attchNode.AppendChild(_fld.GetBO_Xml(xmlDoc, this));
                     }
 
                     root.AppendChild(attchNode);

@@ -9,8 +9,8 @@ using ESBasic;
     {
         public bool SaveTabFld(ref ESRtTables ts, ref ESRtField f)
         {
-            bool pkChanged = f.DBField.hlg;
-            bool idxChanged = f.DBField.hlh;
+            bool pkChanged = f.DBField.IsPk != f.DBField.IsPk_0;
+            bool idxChanged = f.DBField.IsStructChanged;
             ESDBIndexRepo oIdxRepo = new ESDBIndexRepo();
             ESDBIndexs idxs = new ESDBIndexs();
 
@@ -37,7 +37,7 @@ using ESBasic;
                 {
                     foreach (ESDBIndex idx in idxs)
                     {
-                        oIdxRepo.cfu(idx);
+                        oIdxRepo.DropIdx(idx);
                     }
                 }
 
@@ -72,7 +72,7 @@ using ESBasic;
                         {
                             idx.IdxFlds.ItemById(f.BaseFldId).FldName = f.Name;
                         }
-                        oIdxRepo.cft(idx, null);
+                        oIdxRepo.CreateIdx(idx, null);
                     }
                 }
 
@@ -81,7 +81,7 @@ using ESBasic;
                 {
                     t.Fields.Remove(f.Name_0);
                     t.Fields.Add(f);
-                    renameSpec = RefreshFldRefs(f.DtName, "", f.Name_0 + ":" + f.Name, 0, "", t.Id, f.Id.ToString());
+                    renameSpec = RedefineRules(f.DtName, "", f.Name_0 + ":" + f.Name, 0, "", t.Id, f.Id.ToString());
                 }
 
                 bool bCommited = CommitTrans(ref bTrans);
@@ -91,7 +91,7 @@ using ESBasic;
 
                     if (!string.IsNullOrEmpty(renameSpec))
                     {
-                        oRepo.cpb(ref ts, renameSpec);
+                        oRepo.RefreshSpecs(ref ts, renameSpec);
                     }
 
                     if (t.Created && !f.IsVirtual)
@@ -146,7 +146,7 @@ using ESBasic;
                         string fldExp = SqlHelper.AddSquareBrackets(f.DtName, m_oDba.DBMSType) + "." + SqlHelper.AddSquareBrackets(f.Name, m_oDba.DBMSType);
                         bool referenced = false;
 
-                        IESRecordset rs = oRefRepo.cfa(m_oDba, f.Id + ":" + f.BaseFldId, false);
+                        IESRecordset rs = oRefRepo.getRefInfo_(m_oDba, f.Id + ":" + f.BaseFldId, false);
                         while (!rs.eof)
                         {
                             Enum_DataRef_RefType refType = (Enum_DataRef_RefType)rs.get_fieldsInt("RefType", 0);
@@ -211,7 +211,7 @@ using ESBasic;
                         }
                     }
 
-                    if (f.DBField.hlh)
+                    if (f.DBField.IsStructChanged)
                     {
                         Pubfunc.f_appItemToList(f.BaseFldId.ToString(), ref idxFldIds, ",", false);
                     }
@@ -222,7 +222,7 @@ using ESBasic;
                 zj.cak();
                 foreach (ESRtField f in picFlds)
                 {
-                    zj.caf(f, true);
+                    zj.AddDelCases(f, true);
                 }
 
                 ESDBIndexs idxs = new ESDBIndexs();
@@ -237,7 +237,7 @@ using ESBasic;
                     }
                     foreach (ESDBIndex idx in idxs)
                     {
-                        oIdxRepo.cfu(idx);
+                        oIdxRepo.DropIdx(idx);
                     }
                 }
 
@@ -261,7 +261,7 @@ using ESBasic;
                                 idx.IdxFlds.ItemById(f.BaseFldId).FldName = f.Name;
                             }
                         }
-                        oIdxRepo.cft(idx, null);
+                        oIdxRepo.CreateIdx(idx, null);
                     }
                 }
 
@@ -281,7 +281,7 @@ using ESBasic;
                 string renameSpec = "";
                 if (!string.IsNullOrEmpty(renames))
                 {
-                    renameSpec = RefreshFldRefs(t.Name, t.Name_0, renames, t.DtId, baseFldIds, t.Id, fldIds);
+                    renameSpec = RedefineRules(t.Name, t.Name_0, renames, t.DtId, baseFldIds, t.Id, fldIds);
                 }
 
                 bool bCommited = CommitTrans(ref bTrans);
@@ -291,7 +291,10 @@ using ESBasic;
 
                     if (!string.IsNullOrEmpty(renameSpec))
                     {
-                        oTabRepo.ctq(ref ts, renameSpec);
+                        // The returned ids are field ids whose expressions the rename rewrote.
+                        ESRtFieldRepo fldRepo = new ESRtFieldRepo();
+                        fldRepo.JoinTrans(m_oDba);
+                        fldRepo.RefreshSpecs(ref ts, renameSpec);
                     }
 
                     if (t.Created)
@@ -305,14 +308,14 @@ using ESBasic;
                     }
                 }
 
-                zj.cai();
+                zj.EndBatch();
 
                 return bCommited;
             }
             catch (Exception ex)
             {
                 SetErr("Error in ESM.SaveFlds: " + ex.Message, CESEnum_ErrType.Customed, "");
-                zj.caj();
+                zj.ClearBatch();
                 return false;
             }
             finally
@@ -371,7 +374,7 @@ using ESBasic;
                 }
 
                 string kkWkDir = DBHelper.GetKKWkDir(m_oConnState, "");
-                oRepo.bdt(rtId, kkWkDir, null);
+                oRepo.SaveTmpPics(rtId, kkWkDir, null);
 
                 if (!oRepo.IncrementVer(rtId))
                 {
@@ -382,7 +385,7 @@ using ESBasic;
                 ESRtTableRepo oTabRepo = new ESRtTableRepo();
                 oTabRepo.JoinTrans(m_oDba);
 
-                if (!oTabRepo.cth(ref echoMsg, dtSheet, fldRng, rtId))
+                if (!oTabRepo.RefreshDtRng_(ref echoMsg, dtSheet, fldRng, rtId))
                 {
                     ThrowError(oTabRepo.ErrInfo);
                 }
@@ -416,14 +419,14 @@ using ESBasic;
             ClearErr();
             cTmpRepo oRepo = new cTmpRepo();
             oRepo.Connect(m_oDba);
-            if (!oRepo.bde(rtId, shXml))
+            if (!oRepo.SaveSheets(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
                 return false;
             }
 
             oRepo.Connect(localDba);
-            if (!oRepo.bde(rtId, shXml))
+            if (!oRepo.SaveSheets(rtId, shXml))
             {
                 SetErr(oRepo.ErrInfo);
                 return false;
@@ -474,7 +477,7 @@ using ESBasic;
             ref bool logoutAfterCommit, int userId = 0, string fromRcId = "", bool onlyShowCompletedFlds = false)
         {
             ClearErr();
-            BuildWfRef();
+            adb();
             ClearLockAndHiddenInf();
 
             bool bTrans = false;
@@ -524,7 +527,7 @@ using ESBasic;
 
                 if (m_oConnState.loginInfo.appNo == 2 && m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
-                    oTmpRepo.bdu(rtId);
+                    oTmpRepo.MoveTmpPics(rtId);
                 }
 
                 BeginTrans(ref bTrans);
@@ -575,10 +578,10 @@ using ESBasic;
                 if (!string.IsNullOrEmpty(ym.afj))
                 {
                     //一定要在完成所有的数据拷贝后再执行计算器否则公式中对相关字段引用的值不对.
-                    CopyByMarking(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
+                    abk(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
-                SetBarcodeParams(rtId, kk);
+                abp(rtId, kk);
 
 
                 lockFlds = this.GetLockedFlds(rtId, ym.afj);
@@ -720,7 +723,7 @@ using ESBasic;
 
             if (isHypo)
             {
-                b = oRepo.rz(ref oRc, immediate, oUser.UserId, oUser.UserName);
+                b = oRepo.AddCase(ref oRc, immediate, oUser.UserId, oUser.UserName);
             }
             else
             {
@@ -1148,6 +1151,24 @@ using ESBasic;
             }
 
             return str;
+        }
+
+        /// <summary>
+        /// The fields that task wftId hides (ES_WftFld.Hidden), as a comma list of RtfIds.
+        /// </summary>
+        private string GetCurFldBeforeWft2(int wftId, bool onlyShowCompletedFlds, string fldScope, string rtId)
+        {
+            cWorkflowRepo repo = new cWorkflowRepo();
+            repo.Connect(m_oDba);
+            string rtfStr = "";
+            foreach (CESType_wftFld fld in repo.GetAllOfWft(wftId, rtId))
+            {
+                if (fld.Hidden)
+                {
+                    Pubfunc.f_appItemToList(fld.RtfId.ToString(), ref rtfStr, ",", false);
+                }
+            }
+            return rtfStr;
         }
 
         /// <summary>
