@@ -2720,6 +2720,33 @@ create table if not exists ES_DeptAddProp (
     primary key (DeptId)
 )
 ;
+create table if not exists ES_WfLink (
+    PId int,
+    RouteId int,
+    TId int,
+    TtId int,
+    ShapeName varchar,
+    HasExp int,
+    ExpDesc varchar,
+    ExpSpec varchar,
+    JointType int,
+    JointNum int,
+    JointNumType int,
+    LinkDesc varchar,
+    primary key (PId, RouteId)
+)
+;
+create table if not exists ES_WftFld (
+    TId int,
+    RtfId int,
+    Editable int,
+    Hidden int,
+    ClearAtBack int,
+    DelData int,
+    AutoCommitData int,
+    primary key (TId, RtfId)
+)
+;
 create table if not exists ES_CaseLocation (
     RcId varchar(20),
     RtfId int,
