@@ -4006,3 +4006,13 @@ where not exists (select 1 from ES_Dept where DeptNo = '_out')
 ;
 insert into ES_SysId (idName, maxId) select 2, 2 where not exists (select 1 from ES_SysId where idName = 2)
 ;
+alter table ES_WorkFlow add column if not exists ShowAll int
+;
+alter table ES_WftAuthScope add column if not exists actorType int
+;
+alter table ES_VirtualWi add column if not exists TId int
+;
+alter table ES_VWiGroup add column if not exists TId int
+;
+alter table ES_VWiGroup add column if not exists SubState int
+;

@@ -576,3 +576,5 @@ begin
 end
 $$ language plpgsql
 ;
+alter table ES_SmQSend add column if not exists smId int
+;
