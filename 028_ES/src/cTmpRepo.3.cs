@@ -294,10 +294,10 @@ public partial class cTmpRepo:cBORepo
                 this.ThrowError(tb.ErrInfo);
             }
 
-            // Under logic protection the four settings below are forced off in the stored
+            // Under logic protection (no sheet protected in Excel) the four settings below are forced off in the stored
             // properties, whatever the template itself asked for. Saving sheets can therefore
             // overwrite values that UpdateProp wrote earlier.
-            if (x.Sheets.ProtectType == CESEnum_ProtType.Logic) //逻辑保护时，强制将以下定义的属性置为false
+            if (x.Sheets.ProtectType == CESEnum_ProtectType.noProtect) //逻辑保护时，强制将以下定义的属性置为false
             {
                 tb = this.SubTable("ES_TmpProp");
                 tb.SetFldValue("RtId", rtId, rtId, 0, null, Enum_FldValueState.normal, true, false);

@@ -339,6 +339,25 @@ namespace ESBasic.RuleConfigExp
         eDisabled,
     }
 
+    /// <summary>
+    /// The query rule types that fill a form field: plain, simple, cax and web API reader queries.
+    /// </summary>
+    public enum enum_frm_qry_ruleType
+    {
+        val = Enum_RuleType.eRuleQry,
+        valexp = Enum_RuleType.eRuleQrySimple,
+        valchk = Enum_RuleType.eRuleCaxQry,
+        webApiReader = Enum_RuleType.eRuleWebApiReader,
+    }
+
+    /// <summary>
+    /// refID: a fill rule that runs when a field its start condition refers to is updated.
+    /// </summary>
+    public enum enum_Rule_RuleOp
+    {
+        refID = Enum_esRuleOp.eFill_Upd,
+    }
+
     public enum Enum_esSysStd
     {
         esCurrentDate = 1,

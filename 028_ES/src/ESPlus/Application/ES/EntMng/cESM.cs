@@ -451,7 +451,7 @@ using ESBasic;
                 oRepo.JoinTrans(m_oDba);
                 BeginTrans(ref bTrans);
 
-                this.SavePending(t.Name + ":" + t.Name_0, "", t.DtId, "");
+                this.CommitSyncSetting(t.Name + ":" + t.Name_0, "", t.DtId, "");
 
                 bool bCommited = CommitTrans(ref bTrans);
                 return bCommited;
