@@ -2753,6 +2753,10 @@ create table if not exists ES_CasePic (
     W int,
     H int,
     Pic bytea,
+    SaveInto int,
+    NfsFolderId int,
+    RelaFolder varchar(100),
+    PhyFileName varchar(256),
     primary key (No)
 )
 ;
@@ -2771,6 +2775,10 @@ create table if not exists ES_CaseLink (
     Rn int,
     Cn int,
     FileData bytea,
+    SaveInto int,
+    NfsFolderId int,
+    RelaFolder varchar(100),
+    PhyFileName varchar(256),
     primary key (No)
 )
 ;
