@@ -2780,6 +2780,10 @@ create table if not exists ES_CasePic (
     W int,
     H int,
     Pic bytea,
+    SaveInto int,
+    NfsFolderId int,
+    RelaFolder varchar(100),
+    PhyFileName varchar(256),
     primary key (No)
 )
 ;
@@ -2798,6 +2802,10 @@ create table if not exists ES_CaseLink (
     Rn int,
     Cn int,
     FileData bytea,
+    SaveInto int,
+    NfsFolderId int,
+    RelaFolder varchar(100),
+    PhyFileName varchar(256),
     primary key (No)
 )
 ;
