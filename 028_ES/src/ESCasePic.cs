@@ -204,7 +204,7 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>Copies the picture or link numbered no into field rtfId of case destRcId of template rtId, under a new number.</summary>
-    public void AddOnePicOrLink(int numCase, string destRcId, string rtId, string prompt, CESEnum_PicOrLink kind, string no, int rtfId)
+    public void AddOnePicOrLink(string numCase, string destRcId, string rtId, string prompt, CESEnum_PicOrLink kind, string no, int rtfId)
     {
         copyRow(kind, no, destRcId, rtId, rtfId);
     }
