@@ -687,8 +687,8 @@ public class ESRtField : BOItem
         //加入dataType节点
         f.AppendChild(DBField.ToXmlElement(doc));
 
-        // Fields of engine tables get no extra dataType attributes.
-        if (!DBField.m_EngineTable)  //内部字段不需加附加信息
+        // Predefined (internal) fields get no extra dataType attributes.
+        if (!DBField.PreDefined)  //内部字段不需加附加信息
         {
             #region dataType 节点附加信息
             XmlNode dataTypeNode = f.SelectSingleNode("Field/dataType");
