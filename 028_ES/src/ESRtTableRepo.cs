@@ -2414,6 +2414,20 @@ public class ESRtTableRepo : BOSet
 	{
 		return rtFieldRepo.RefreshSpecs(ref ts, rtfIds);
 	}
+	/// <summary>Reloads the list specs of the fields of x that have a standard and writes the fields into dba.</summary>
+	internal void repairFldListfill_(ESRtTable x, CLDBCommon.IDBAccessor dba)
+	{
+		string rtfIds = "";
+		foreach (ESRtField f in x.Fields)
+			if (f.FldStdList.Count > 0)
+				Pubfunc.f_appItemToList(f.Id.ToString(), ref rtfIds, ",");
+		if (string.IsNullOrEmpty(rtfIds))
+			return;
+		ESRtTables ts = new ESRtTables();
+		ts.Add(x);
+		if (!RefreshSpecs(ref ts, rtfIds) || !UpdateFlds(ref x, false, dba))
+			ThrowError(ErrInfo);
+	}
 	internal void Create_BigTempTable_(ESRtTable t, CLDBCommon.IDBAccessor dba)
 	{
 		// create the temp table

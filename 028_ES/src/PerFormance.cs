@@ -21,6 +21,19 @@ public static class PerFormance
         }
     }
 
+    /// <summary>Stops counter id and traces it; false when no such counter runs.</summary>
+    public static bool Stop(string db, int id)
+    {
+        KeyValuePair<Stopwatch, int> c;
+        lock (counters)
+        {
+            if (!counters.TryGetValue(id, out c)) return false;
+            counters.Remove(id);
+        }
+        Trace.WriteLine(string.Format("{0} user {1}: {2} ms", db, c.Value, c.Key.ElapsedMilliseconds));
+        return true;
+    }
+
     public static void Count(ref CESTypeConnState st, string db, int id, string note, string rtId)
     {
         KeyValuePair<Stopwatch, int> c;

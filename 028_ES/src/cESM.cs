@@ -797,7 +797,7 @@ public partial class cESM : BaseDBOperator
 
         cWorkflowRepo repo = new cWorkflowRepo();
         repo.JoinTrans(this);
-        repo.hfw(refIds, refDBTableIds, tables);
+        repo.RefreshLinkExp_(refIds, refDBTableIds, tables);
     }
 
     private void CommitRefreshCommitByCond(string refDBTableIds, string tables, int refTabId, string include)
@@ -811,7 +811,7 @@ public partial class cESM : BaseDBOperator
 
         cWorkflowRepo repo = new cWorkflowRepo();
         repo.JoinTrans(this);
-        repo.hfx(refIds, refDBTableIds, tables);
+        repo.RefreshCommitByCondExp_(refIds, refDBTableIds, tables);
     }
 
     private void CommitRefreshNotice(string refDBTableIds, string tables, int refTabId, string include)

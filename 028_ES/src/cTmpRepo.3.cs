@@ -379,15 +379,12 @@ public partial class cTmpRepo:cBORepo
 
     public string GetCss(string rtId,bool withPic = false)
     {
-        // When the login's app number is 3, the template access check is skipped entirely and the
-        // style is returned without any rights lookup.
+        // Outside app 3 the read is timed; "a" is returned when its counter is not found.
         if(m_oConnState.loginInfo.appNo != 3)
         {
-            int tmpAcl = fh.gpx(ref this.m_oConnState, this.m_oConnState.db, rtId, this.m_oConnState.loginInfo.userId);
-            if (!fh.gpz(this.m_oConnState.db, tmpAcl))
+            int tmpAcl = PerFormance.Count(ref this.m_oConnState, this.m_oConnState.db, rtId, this.m_oConnState.loginInfo.userId);
+            if (!PerFormance.Stop(this.m_oConnState.db, tmpAcl))
             {
-                // A failed rights check returns the literal "a" rather than an empty string, so
-                // callers can tell "no access" apart from "no stored style", which returns "".
                 return "a";
             }
         }

@@ -264,6 +264,47 @@ public class cWorkflowRepo : BOSet1
         t.TId_0 = t.TId;
     }
 
+    /// <summary>Rewrites the conditions of the routes routeIds (ES_WfLink) after tables or fields were renamed.</summary>
+    internal void RefreshLinkExp_(string routeIds, string tableNamePair, string fldNamePairs)
+    {
+        RefreshExp_("RouteId", routeIds, tableNamePair, fldNamePairs);
+    }
+
+    /// <summary>The same for the routes out of the tasks tIds, whose conditions decide where a commit goes.</summary>
+    internal void RefreshCommitByCondExp_(string tIds, string tableNamePair, string fldNamePairs)
+    {
+        RefreshExp_("TId", tIds, tableNamePair, fldNamePairs);
+    }
+
+    private void RefreshExp_(string keyFld, string ids, string tableNamePair, string fldNamePairs)
+    {
+        CESExpresstion exp = new CESExpresstion();
+        foreach (string id in ids.Split(','))
+        {
+            cESParams where = new cESParams();
+            where.SetInt(0, keyFld, int.Parse(id));
+            where.SetInt(1, "HasExp", 1);
+            IESRecordset rs = m_oDba.SelectTable("ES_WfLink", "PId,RouteId,ExpDesc,ExpSpec", where, "RouteId");
+            List<object[]> rows = new List<object[]>();
+            while (rs != null && !rs.eof)
+            {
+                rows.Add(new object[] { rs.get_fieldsInt("PId"), rs.get_fieldsInt("RouteId"), rs.get_fieldsText("ExpDesc"), rs.get_fieldsText("ExpSpec") });
+                rs.MoveNext();
+            }
+            foreach (object[] r in rows)
+            {
+                cESParams vals = new cESParams();
+                vals.SetText(0, "ExpDesc", exp.ChangeExpWithNewDtDfNames(tableNamePair, fldNamePairs, (string)r[2]));
+                vals.SetText(1, "ExpSpec", exp.ChangeExpWithNewDtDfNames(tableNamePair, fldNamePairs, (string)r[3]));
+                cESParams key = new cESParams();
+                key.SetInt(0, "PId", (int)r[0]);
+                key.SetInt(1, "RouteId", (int)r[1]);
+                if (!m_oDba.UpdateTable("ES_WfLink", vals, key))
+                    ThrowError(m_oDba.errDescription);
+            }
+        }
+    }
+
     /// <summary>
     /// The tasks of process pId and its routes (ES_WfLink).
     /// </summary>
