@@ -4,17 +4,20 @@ Imports CLDBCOMMON
 
 
 Namespace ESWeb10
-Public Class EsComWrapper
+Partial Public Class EsComWrapper
   Implements IDisposable
   Private m_comObj As Object
   Private m_disposedValue As Boolean = False        ' To detect redundant calls
   ''' <summary>
   ''' The caller's reference is kept and released once on Dispose.
   ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Sub New(ByRef comObj As Object)
     m_comObj = comObj
   End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Protected Overridable Sub Dispose(ByVal disposing As Boolean)
     If Not Me.m_disposedValue Then
       If Not m_comObj Is Nothing Then
@@ -25,13 +28,16 @@ Public Class EsComWrapper
     ' time.
     Me.m_disposedValue = True
   End Sub
+#End If
 
   ' A derived class should not be able to override this method.
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Sub Dispose() Implements IDisposable.Dispose
     ' Do not change this code.  Put cleanup code in Dispose(ByVal disposing As Boolean) above.
     Dispose(True)
     GC.SuppressFinalize(Me)
   End Sub
+#End If
 
 End Class
 End Namespace

@@ -7,13 +7,15 @@ Namespace ESWeb10
     ''' 用于实现模拟ES的通过IM的消息的传递
     ''' </summary>
     ''' <remarks></remarks>
-    Public Class ImMsg
+    Partial Public Class ImMsg
         Public tag As String
         Public msgType As CESEnum_IMmsgType
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Enum CESEnum_IMmsgType
             msgGeneral = 0  '一般消息
             msgEsop = 1     'ES操作 该类型下 esop有效
         End Enum
+#End If
 
         Public fromJid As String
         Public fromDisp As String
@@ -28,6 +30,7 @@ Namespace ESWeb10
         Public backWi As String
         Public stopSesIds As String
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Enum CESEnum_IMesop
             esopNone = 0
             esopLogin = 1   '登录
@@ -41,6 +44,8 @@ Namespace ESWeb10
             esopTerminateIP = 9 'ES终止ip
             esopUntreadWi = 10 '作废流程
         End Enum
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function ToXml() As String
             Dim xmldoc As New XmlDocument
             Dim xmlele As XmlElement
@@ -78,6 +83,7 @@ L1:
             ToXml = ""
             Resume L0
         End Function
+#End If
 
         ''' <summary>
         ''' 代理发送提交流程指令到esServer，该方法只在web下使用，用于通知服务器可以进行流程调度
@@ -85,6 +91,7 @@ L1:
         ''' <param name="thisConn"></param>
         ''' <param name="wiIds">需要提交的流程号，以';'分割</param>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SendWiMsg2ESServer(ByVal thisConn As ESWeb10.connInfo, ByVal wiIds As String)
             If String.IsNullOrEmpty(wiIds) Then Exit Sub
 
@@ -104,7 +111,9 @@ L1:
             End Try
 
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function GetWiMsg2ESServer(ByVal thisConn As ESWeb10.connInfo, ByVal wiIds As String) As String
             If String.IsNullOrEmpty(wiIds) Then Return ""
 
@@ -123,6 +132,7 @@ L1:
             Return ToXml()
 
         End Function
+#End If
 
         ''' <summary>
         ''' 通知ESserver终止指定的会话 
@@ -130,6 +140,7 @@ L1:
         ''' <param name="thisConn"></param>
         ''' <param name="sesIds">需要终止的会话id，以';'分割</param>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SendSesTerminateMsg2ESServer(ByVal thisConn As ESWeb10.connInfo, ByVal sesIds As String)
             If String.IsNullOrEmpty(sesIds) Then Exit Sub
 
@@ -161,8 +172,10 @@ L1:
             End Try
 
         End Sub
+#End If
 
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Shared Function conJid(ByVal uid As String, ByVal server As String, Optional ByVal db As String = "", Optional ByVal sesId As String = "", Optional ByVal ip As String = "", Optional ByVal localPort As Long = 0) As String
             conJid = ""
             Dim jid As String = ""
@@ -177,6 +190,7 @@ L1:
 
             conJid = jid
         End Function
+#End If
 
     End Class
 End Namespace

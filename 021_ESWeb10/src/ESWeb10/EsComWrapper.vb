@@ -15,7 +15,7 @@ Namespace ESWeb10
     '该功能仅实现对COM组件进行简单包装，尚待进一步要求观察
     '</bug>    
     '</summary>
-    Public Class EsComWrapper
+    Partial Public Class EsComWrapper
         Implements IDisposable
 #Region "私有变量"
         Private m_obj As Object

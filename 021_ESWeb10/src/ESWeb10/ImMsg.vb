@@ -4,7 +4,8 @@ Imports System.Xml
 Imports CLDBCommon
 
 Namespace ESWeb10
-Public Class ImMsg
+Partial Public Class ImMsg
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Enum CESEnum_IMesop
         esopNone = 0                '无动作
         esopLogin = 1               '用户登录
@@ -18,29 +19,56 @@ Public Class ImMsg
         esopTerminateIP = 9         '中止指定ip上的节点，意味着同时断开socket
         esopUntreadWi = 10          '将已读消息设置为未读
     End Enum
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Enum CESEnum_IMmsgType
         msgGeneral = 0                      '通用文本消息
         msgEsop = 1                         '动作
     End Enum
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public tag As String
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public msgType As CESEnum_IMmsgType
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public fromJid As String
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public fromDisp As String                           '发送者显示名字，我们规定少用utc，所以这里的名字也不可能在服务器上被更改，但从状态上我们可以选择显示是否登录
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public toJid As String                              '接收者Jid
+#End If
     '以上是xml标签的属性专用或者主要属性
     '以下是xml标签内容
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public subject As String                            '主题，比如在im里，我们一般显示body头多少个字作为list显示的内容
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public body As String                               '具体的消息文字信息，或者操作指令的nv
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public esop As CESEnum_IMesop                       '【esop=0】操作码,
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public esRcId As String                             '【esop=0】
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public esWiId As String                             '【esop=0】
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public backWi As String                         '【esop=0】操作的回退wi，对于递交操作，标明前序的工作history wi，否则为空
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public stopSesIds As String                             '【esop=6】，哪个session终止，以逗号隔开
+#End If
 
     Public Sub New()
 

@@ -4,8 +4,8 @@ Option Explicit On
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
-Namespace GardaLia
-Public Class TreeViewEx
+Namespace ESWeb10
+Partial Public Class TreeViewEx
 	Inherits TreeView
 
 	''' <summary>
@@ -16,7 +16,7 @@ Public Class TreeViewEx
 	End Function
 End Class
 
-Public Class TreeNodeEx
+Partial Public Class TreeNodeEx
 	Inherits TreeNode
 
 	Protected Overrides Sub RenderPreText(ByVal writer As HtmlTextWriter)

@@ -363,19 +363,19 @@ nextfld:
         End Select
     End Sub
     Sub setTCondValue(ByVal strXML As String)
-        Dim xmlDOM As Xml.XmlDocument
-        xmlDOM = New Xml.XmlDocument
+        Dim xmlDOM As System.Xml.XmlDocument
+        xmlDOM = New System.Xml.XmlDocument
         xmlDOM.XmlResolver = Nothing
         Dim tvalue As String
         tvalue = ""
         xmlDOM.LoadXml(strXML)
 
-        Dim root As Xml.XmlElement
+        Dim root As System.Xml.XmlElement
         root = xmlDOM.DocumentElement
 
         Dim i, j As Integer
         Dim Tr As TableRow
-        Dim condNode As Xml.XmlNode
+        Dim condNode As System.Xml.XmlNode
 
         For i = 0 To Me.tCond.Rows.Count - 1
             Tr = Me.tCond.Rows(i)
@@ -425,11 +425,11 @@ nextfld:
         Return String.Equals(target.GetLeftPart(UriPartial.Authority), Request.Url.GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase)
     End Function
     Sub newXML()
-        Dim root, cond As Xml.XmlElement
-        Dim xmlDOM As Xml.XmlDocument
+        Dim root, cond As System.Xml.XmlElement
+        Dim xmlDOM As System.Xml.XmlDocument
         Dim chk As CheckBox
         Dim op1 As CESEnum_CompOp
-        xmlDOM = New Xml.XmlDocument
+        xmlDOM = New System.Xml.XmlDocument
         root = xmlDOM.CreateElement("filter")
         root.SetAttribute("op", "and")
         Dim tvalue As String

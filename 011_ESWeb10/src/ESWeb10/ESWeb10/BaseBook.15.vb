@@ -509,6 +509,7 @@ Namespace ESWeb10.ESWeb10
             info.Source = PubWeb.push(errSource, info.Source)
         End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function CreateRcFile(ByVal rootPath As String, ByVal saveCase As Boolean, ByRef err As String, ByVal ruleIds As String) As String
             Dim ruleName As String = Nothing
             Dim casePic As ESCasePic
@@ -576,6 +577,7 @@ Namespace ESWeb10.ESWeb10
             End If
             Return caseName
         End Function
+#End If
 
     End Class
 

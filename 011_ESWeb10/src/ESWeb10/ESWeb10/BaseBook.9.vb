@@ -14,6 +14,7 @@ Namespace ESWeb10.ESWeb10
         ''' printing. Empty required fields set hasError and errSheetNo, and add Hashtables with t,
         ''' r, c, err and an optional pp to errSpec.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function makeRcXml(Optional ByVal moTpRootOld As XmlElement = Nothing,
                                   Optional ByVal topTagIsRc As Boolean = True,
                                   Optional ByVal needChkNull As Boolean = False,
@@ -574,6 +575,7 @@ Namespace ESWeb10.ESWeb10
                 makeRcXml = rcEle.OuterXml
             End If
         End Function
+#End If
 
     End Class
 

@@ -24,17 +24,27 @@ Partial Public Class BaseBook
     Private Const cstHeaderHeight = "22px" '表头行高
 
     Private m_err As ErrInfo
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private thisBook As BookProp
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private thisConn As connInfo
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moFormat As ESFormat
+#End If
     Public moIfFormat As ESFormat
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As New ArrayList
+#End If
     Public moTpRoot As XmlElement
     Public moTpRootOld As XmlElement
     Public moBkRoot As XmlElement
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTsNode As XmlElement
+#End If
     Public moFsRoot As XmlElement
     Public moCsRoot As XmlElement
     Public moChartsRoot As XmlElement
@@ -46,15 +56,21 @@ Partial Public Class BaseBook
     Public moIfStsRoot As XmlElement
     Public moDvsAllRoot As XmlElement
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moOptions As XmlElement '[8395]加 以满足打印等配置选项的需要
+#End If
 
     Public moLockAreaRoot As XmlElement
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
+#End If
 
     Public moRulesInputsRoot As XmlElement '规则输入参数的子Xml.格式：<para pId="1" v="Avalue" />,v的属性可以是Variant、Array、Array2，现在暂时不反序列化，而是保存成字符串。从ESF取到的字符串原样发送给juice,然后Juice保存到ESB Xml中
 
     Public mhFormulaCells As New Dictionary(Of String, Integer)   '保存本次需要计算的单元格个数
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhResult As Hashtable    '保存需要从ESB返回到ESF的单元格的计算结果
+#End If
 
     Public moCalculator As ESCalculator
 
@@ -72,11 +88,18 @@ Partial Public Class BaseBook
     Public m_sFldsHasAuth As String '认证结果
 
     Private mhAutoPostbackCells As New Dictionary(Of String, Integer)
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oESTabs As ESRtTables
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oTabs As xlTables
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oSignRcs As ESSignRcInfos
+#End If
     Private m_oFillProp As CESType_FillProp
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByRef conn As connInfo, ByRef bookData As BookData, Optional ByVal pCacheCellsChanged As Boolean = False, Optional ByVal pushResult As IPushResult = Nothing, Optional noFormatConditions As Boolean = False)
         Me.thisConn = conn
         Me.m_oDba = DBHelper.CreateDba2Local(Me.thisConn.localDBKey, "")
@@ -93,7 +116,9 @@ Partial Public Class BaseBook
         GetESRules_()
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByVal tpRoot As XmlElement, ByRef book As BookProp, ByRef conn As connInfo, _
     Optional ByVal printProp As String = "", Optional ByVal inputsRoot As XmlElement = Nothing,
     Optional ByVal needExpand As Boolean = False, Optional ByVal ChangedFlds As String = "", Optional noFormatConditions As Boolean = False)
@@ -134,40 +159,54 @@ Partial Public Class BaseBook
         End If
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property RuleInsDetails() As cRuleInsDetails
         Get
             Return m_oRuleInsDetails
         End Get
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errNumber() As Integer
         Get
             errNumber = Me.m_err.Number
         End Get
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property ErrDescription() As String
         Get
             ErrDescription = Me.m_err.Description
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property BookProp() As BookProp
         Get
             BookProp = Me.thisBook
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property NeedCalFormulas() As Boolean
         Get
             Return mhFormulaCells.Count > 0
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property ArrV() As ArrayList
         Get
             Return moArrV
         End Get
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property SheetInfo() As ArrayList
         Get
             Return moSheetInfo
@@ -176,7 +215,9 @@ Partial Public Class BaseBook
             moSheetInfo = Value
         End Set
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property Tables() As xlTables
         Get
             If m_oTabs Is Nothing Then
@@ -185,7 +226,9 @@ Partial Public Class BaseBook
             Tables = m_oTabs
         End Get
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property EsTables() As ESRtTables
         Get
             If m_oESTabs Is Nothing Then
@@ -194,7 +237,9 @@ Partial Public Class BaseBook
             EsTables = m_oESTabs
         End Get
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property CacheCellsChanged() As Boolean
         Get
             Return Not mhResult Is Nothing
@@ -209,14 +254,18 @@ Partial Public Class BaseBook
             End If
         End Set
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property ArrVResult() As ArrayList
         Get
             ' Valid only while CacheCellsChanged is True; otherwise mhResult is Nothing.
             Return New ArrayList(mhResult.Values)
         End Get
     End Property
+#End If
 
     Private m_bExpended As Boolean = False
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property Expended() As Boolean
         Get
             Return m_bExpended
@@ -225,6 +274,7 @@ Partial Public Class BaseBook
             m_bExpended = value
         End Set
     End Property
+#End If
 
     ''' <summary>
     ''' A supplied push result always wins. Without one, an EsWebPushResult is created only when
@@ -243,6 +293,7 @@ Partial Public Class BaseBook
     End Sub
 
     '获取位于指定位置上的字段。
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFldWithPosition(ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer) As xlField
         Dim oFld As xlField = Nothing
         ' Finds the first field in "ts" whose r1..r2 and c1..c2 range on sheet sh contains the
@@ -263,6 +314,7 @@ Partial Public Class BaseBook
         Return oFld
 
     End Function
+#End If
 
     '获取指定Sheet、行和列的Value值。
     Friend Function GetCellVal(ByVal sh As Integer, ByVal r1 As Long, ByVal c1 As Long, Optional ByRef txt As String = "") As Object
@@ -316,12 +368,14 @@ Partial Public Class BaseBook
     End Function
 
 #Region "加载xml文件"
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub loadXml(ByVal sTp As String)
         Dim oXmlDoc As New XmlDocument
         oXmlDoc.LoadXml(sTp)
         Me.moTpRoot = oXmlDoc.DocumentElement
         Me.loadRoot(Me.moTpRoot)
     End Sub
+#End If
 
     ''' <summary>
     ''' The order matters: MakeSheetInfo needs bk, cs and fs; the calculator needs the sheet info;
@@ -364,6 +418,7 @@ Partial Public Class BaseBook
 #End Region
 
 #Region "序列化成Session"
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub toSession(ByRef thisBookData As BookData)
         thisBookData.TpXml = PubWeb.Encrypt(moTpRoot.OuterXml, PubWeb.esSec_op.Tpxml) '可能要保存moTp和moIfRoot
         ' Empty lock areas and print settings are not written, so an earlier value already in
@@ -389,6 +444,7 @@ Partial Public Class BaseBook
         thisBookData.FldsHasAuth = m_sFldsHasAuth
 
     End Sub
+#End If
 
     Private Sub fmSession(ByRef thisBookData As BookData)
         Dim sTp As String
@@ -428,20 +484,27 @@ Partial Public Class BaseBook
 #End Region
     Private m_oRuleQrys As cRuleQrys
     Private m_oRuleInsDetails As cRuleInsDetails
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oDba As IDBAccessor
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oPushResult As IPushResult
+#End If
 
 #Region "序列化成moArrV"
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function MakeArrv(Optional ByVal ChangedFlds As String = "") As ArrayList
         ' Clear resets the value array before Update rebuilds it, limited by ChangedFlds.
         Me.Clear()
         Me.Update(ChangedFlds)
         Return moArrV
     End Function
+#End If
 #End Region
 
     Private m_bNoFormatConditions As Boolean = False
     '在整个表格workbook的数值加载完毕后,页面未render前调用，主要是为了动态计算formatCondition的值,和锁定单个单元格
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub MakeArrv_PreRender()
         ' Nothing here runs for hidden books. Formula locking and autopostback cells apply only
         ' when the book is editable.
@@ -458,6 +521,7 @@ Partial Public Class BaseBook
         End If
 
     End Sub
+#End If
 
 #Region "工作薄sheet个数和在tp中的次序修订2010.1.4"
     ''' <summary>

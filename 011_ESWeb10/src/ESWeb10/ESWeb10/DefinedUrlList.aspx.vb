@@ -323,7 +323,7 @@ Namespace ESWeb10.ESWeb10
                     dbGrid.SelectedIndex = 0
                 End If
 
-            Catch twe As Xml.XmlException
+            Catch twe As System.Xml.XmlException
                 ' Paging is reset to a single empty page so the pager controls stay consistent
                 ' after an error.
                 errWindow.errDebug(Me, twe.LineNumber, twe.Message, True)

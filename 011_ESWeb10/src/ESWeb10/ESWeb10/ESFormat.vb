@@ -11,13 +11,14 @@ Namespace ESWeb10.ESWeb10
 ''' 管理单元格格式，对单元格的取值进行格式化处理
 ''' </summary>
 ''' -----------------------------------------------------------------------------
-Public Class ESFormat
+Partial Public Class ESFormat
     Private m_hFormat As New Hashtable
 
     ''' <summary>
     ''' 构造式，缓存所有样式的格式串
     ''' </summary>
-    Public Sub New(ByVal stsRoot As Xml.XmlElement)
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+    Public Sub New(ByVal stsRoot As System.Xml.XmlElement)
         m_hFormat.Clear()
         If stsRoot Is Nothing = False Then
             Dim i As Integer
@@ -46,6 +47,7 @@ Public Class ESFormat
             Next
         End If
     End Sub
+#End If
 
     ''' <summary>
     ''' 按格式规则计算
@@ -120,6 +122,7 @@ Public Class ESFormat
     ''' <param name="c">绝对列，自0起</param>
     ''' <param name="sV">原始值</param>
     ''' <param name="sTxt">格式化字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub getValByStyle(ByVal tpRoot As XmlElement, ByVal sh As Integer, ByVal r As Long, ByVal c As Long, ByRef sV As String, ByRef sTxt As String)
         Dim [oN] As XmlElement
         Dim sId As String = ""
@@ -132,6 +135,7 @@ Public Class ESFormat
 
         Me.getValByStyle(sId, sV, sTxt)
     End Sub
+#End If
 
     ''' <summary>
     ''' Rounds to d decimals, adds group separators when c is 1, and prefixes m. Example: 1234.567

@@ -148,7 +148,7 @@ Public Class ESVbPub
             fieldsNode = xmlDoc.DocumentElement
         End If
 
-        fieldNode = CType(fieldsNode.SelectSingleNode("field[@name='" & sType & "']"), Xml.XmlElement)
+        fieldNode = CType(fieldsNode.SelectSingleNode("field[@name='" & sType & "']"), System.Xml.XmlElement)
         If fieldNode Is Nothing Then
             xmlDoc.LoadXml(SetDefaultCol(res.ResourceManager, sType, True))
             fieldNode = xmlDoc.DocumentElement

@@ -8,7 +8,7 @@ Namespace ESWeb10.ESWeb10
     ''' This class loads a named pick-list. It builds group or tree nodes, pages filtered rows,
     ''' reports hidden columns and maps list fields onto form fields.
     ''' </summary>
-    Public Class EsPopList
+    Partial Public Class EsPopList
         Public m_err As New CesError
 
         Private thisConn As connInfo
@@ -38,9 +38,9 @@ Namespace ESWeb10.ESWeb10
         Private m_iR As Integer
         Private m_iC As Integer
 
-        Private moTpXml As New Xml.XmlDocument
-        Private moTpRoot As Xml.XmlElement
-        Private moRcXml As New Xml.XmlDocument
+        Private moTpXml As New System.Xml.XmlDocument
+        Private moTpRoot As System.Xml.XmlElement
+        Private moRcXml As New System.Xml.XmlDocument
 
         Private msStdFilter As String = ""
         Private m_sFilter As String = ""
@@ -48,6 +48,7 @@ Namespace ESWeb10.ESWeb10
         Private msFillFlds As String = ""
         Private msRtfId As Integer
         Private msParas As String = ""
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal conn As connInfo, ByVal hasKK As Boolean, ByVal paraThisBook As BookProp)
             thisConn = conn
 
@@ -56,15 +57,21 @@ Namespace ESWeb10.ESWeb10
             m_oListRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
             m_oTreeRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SetTpXml(ByVal tpXml As Byte())
             Dim stps As String
             stps = Decrypt(tpXml, esSec_op.Tpxml)
             moTpXml.LoadXml(stps)
             moTpRoot = moTpXml.DocumentElement
         End Sub
-        Public Sub SetTpRoot(ByVal xml As Xml.XmlElement)
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+        Public Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
             moTpRoot = xml
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub InitForCase(ByVal arrV As ArrayList, ByVal r As Integer, ByVal c As Integer, ByVal filter As String)
             ' This does nothing without KK. An empty filter keeps the previous parameters.
             If Not m_bHasKK Then Return
@@ -76,6 +83,8 @@ Namespace ESWeb10.ESWeb10
                 msParas = filter
             End If
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub InitFldWithId(ByVal tabs As ESRtTables, ByVal tId As Integer, ByVal fId As Integer, ByVal pos As Integer, ByVal xlTabs As xlTables)
             Dim xlT As xlTable
             Dim xlF As xlField
@@ -95,6 +104,7 @@ Namespace ESWeb10.ESWeb10
                 m_iC = m_iC + pos
             End If
         End Sub
+#End If
 
         ''' <summary>
         ''' The list is loaded once. Later calls with another name reuse the cached list.
@@ -384,11 +394,11 @@ Namespace ESWeb10.ESWeb10
             Dim v As Object
             Dim b As Boolean
             Dim i As Integer
-            Dim rNode As Xml.XmlElement
-            Dim dNode As Xml.XmlElement = moRcXml.CreateElement("d")
-            Dim fNode As Xml.XmlElement
-            Dim tNode As Xml.XmlElement
-            Dim rowNode As Xml.XmlElement
+            Dim rNode As System.Xml.XmlElement
+            Dim dNode As System.Xml.XmlElement = moRcXml.CreateElement("d")
+            Dim fNode As System.Xml.XmlElement
+            Dim tNode As System.Xml.XmlElement
+            Dim rowNode As System.Xml.XmlElement
             Dim sv As String
             Dim disp As String
             Dim paras As String
@@ -566,10 +576,10 @@ Namespace ESWeb10.ESWeb10
             ElseIf m_sFilter = "" Then
                 filter = msStdFilter
             Else
-                Dim xmlDoc As New Xml.XmlDocument
-                Dim xmlNodeFrom As Xml.XmlNode
-                Dim xmlRoot As Xml.XmlElement
-                Dim oRoot As Xml.XmlElement
+                Dim xmlDoc As New System.Xml.XmlDocument
+                Dim xmlNodeFrom As System.Xml.XmlNode
+                Dim xmlRoot As System.Xml.XmlElement
+                Dim oRoot As System.Xml.XmlElement
                 xmlDoc.LoadXml(m_sFilter)
                 xmlRoot = xmlDoc.DocumentElement
                 ' Both strings are loaded into the same XmlDocument. The first root stays an
@@ -588,6 +598,7 @@ Namespace ESWeb10.ESWeb10
             Return filter
         End Function
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function GetHiddenFlds() As String
             Dim i As Integer
             Dim ret As String = ""
@@ -614,6 +625,7 @@ Namespace ESWeb10.ESWeb10
             End Try
             Return ret
         End Function
+#End If
 
         Private Sub MakeTreeFilter(ByVal treeName As String)
             Dim tFN() As String

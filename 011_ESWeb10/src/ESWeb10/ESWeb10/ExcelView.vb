@@ -1,11 +1,14 @@
 Imports System.Web
 Imports System.Drawing
 Namespace ESWeb10.ESWeb10
-Public Class ExcelView
+Partial Public Class ExcelView
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function stdType2TdStyle(ByVal stdType As Integer) As editStyle
         Return stdType2TdStyleNew(stdType, Nothing)
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function stdType2TdStyleNew(ByVal stdType As Integer, ByVal f As ESRtField) As editStyle
         Dim ret As editStyle = editStyle.textbox
         ret = stdType
@@ -36,7 +39,9 @@ Public Class ExcelView
         End Select
         Return ret
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function GetCellHeightHasRowspan(ByVal r1 As Integer, ByVal r2 As Integer, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Double)
         Dim ret As Integer = 0
         For c As Integer = r1 To r2
@@ -44,9 +49,11 @@ Public Class ExcelView
         Next
         Return ret
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeImg(ByRef oCell As Hashtable, ByVal sheetNo As Integer, ByVal r As Long, ByVal c As Long, ByRef arrT As ArrayList,
-                            ByVal mRm As Resources.ResourceManager,
+                            ByVal mRm As System.Resources.ResourceManager,
                             ByVal rowsHidden As Dictionary(Of Integer, Integer),
                             ByVal rowsNotstd As Dictionary(Of Integer, Integer),
                             ByVal stdHeight As Double,
@@ -233,7 +240,9 @@ Public Class ExcelView
 
         Return picElement
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function GetRowHeight(ByVal r As Integer, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Double) As Double
         If rowsHidden.ContainsKey(r) Then
             Return 0 '隐藏行返回0
@@ -244,7 +253,9 @@ Public Class ExcelView
             Return stdHeight
         End If
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeHref(ByRef oCell As Hashtable, ByVal page As Web.UI.Page) As String
         If PubWeb.getProp(oCell, "v", "") = "" Then Return ""
         If Not oCell.ContainsKey("src") Then Return ""
@@ -288,6 +299,8 @@ Public Class ExcelView
 
         Return hrefT
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeHrefForUrl(ByRef oCell As Hashtable, ByVal page As Web.UI.Page) As String
         If PubWeb.getProp(oCell, "v", "") = "" Then Return ""
 
@@ -319,7 +332,9 @@ Public Class ExcelView
 
         Return hrefT
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeTxt(ByRef oCell As Hashtable, ByVal r As Integer, ByVal c As Integer, ByVal kk As String, ByVal isNotStdRow As Boolean, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Integer) As String
         Dim ret As String = ""
         If oCell.ContainsKey("txt") Then
@@ -364,7 +379,9 @@ Public Class ExcelView
 
         Return ret
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function GetPicFileToLocal(ByVal sPicNo As String, ByVal thisConn As connInfo, Optional ByRef path As String = "", Optional ByVal picOrLink As Integer = 1) As String
         Dim f As String = ""
         Dim m As CLDBM.cESM = New CLDBM.cESM()
@@ -379,7 +396,9 @@ Public Class ExcelView
         End If
         Return f
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetPicAfterSelected(ByVal kk As String, ByVal thisConn As connInfo, ByVal page As Web.UI.Page, ByRef arrFill As ArrayList)
         Dim btCode As Integer
         Dim bT As Long
@@ -464,6 +483,7 @@ Public Class ExcelView
             End If
         End While
     End Sub
+#End If
 
     Private Shared Function GetHrefHtmlCss_(ByRef oCell As Hashtable) As String
         Dim hrefT As String

@@ -12,7 +12,7 @@ Imports ESCoreNet.Reporting
 
 Namespace ESWeb10.ESWeb10
 Partial Public Class FileUpload
-    Inherits ESBasePage.ESBasePage
+    Inherits ESBasePage
     Dim msUrl As String
     Dim msOpType As String
     Dim m_oDba As IDBAccessor

@@ -628,7 +628,7 @@ Partial Public Class Main1
             Dim leftCls As String = ""
             Dim h As String = ""
 
-            For Each child As Xml.XmlElement In moBaseBook.moBkRoot
+            For Each child As System.Xml.XmlElement In moBaseBook.moBkRoot
 
                 If child.ChildNodes.Count <> 0 Then
 

@@ -12,7 +12,7 @@ Imports ESCore3
 Imports System.Text.RegularExpressions
 Imports ADODB
 Namespace ESWeb10.ESWeb10
-    Public Class Rules
+    Partial Public Class Rules
 
 
         Public errNumber As Integer
@@ -47,17 +47,23 @@ Namespace ESWeb10.ESWeb10
         Private Shared m_oRuleInsDetails As cRuleInsDetails
 
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New()
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal oBaseBook As BaseBook)
             setBaseBook(oBaseBook)
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public ReadOnly Property errDescription() As String
             Get
                 errDescription = errDesc
             End Get
         End Property
+#End If
         '********************************************************************
         '
         '功能､機能:初始化错误
@@ -82,6 +88,7 @@ Namespace ESWeb10.ESWeb10
             errNumber = num
             errDesc = desc
         End Sub
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Private Sub setBaseBook(ByVal basebook As BaseBook)
             moBaseBook = basebook
             m_oTabs = moBaseBook.Tables
@@ -91,7 +98,9 @@ Namespace ESWeb10.ESWeb10
             m_oRuleInsDetails = moBaseBook.RuleInsDetails
 
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function Rule_Apply(ByVal useBy As String, ByVal rules As String, ByVal inputRoot As XmlElement, ByVal thisconn As connInfo, ByVal rm As System.Resources.ResourceManager, ByRef oBaseBook As BaseBook, Optional ByRef hasOps As Boolean = False,
            Optional ByRef expanded As Boolean = False, _
            Optional ByVal expandThenReturn As Boolean = False, _
@@ -107,7 +116,7 @@ Namespace ESWeb10.ESWeb10
             ' With an empty root, Apply finds no child nodes and resets the agent's InputVar to
             ' "".
             If inputRoot Is Nothing Then
-                Dim uio As New Xml.XmlDocument
+                Dim uio As New System.Xml.XmlDocument
                 inputRoot = uio.CreateElement("allInputVars")
             End If
             Dim rng As New xlRng
@@ -166,6 +175,7 @@ Namespace ESWeb10.ESWeb10
 
             Return True
         End Function
+#End If
         '2011.8.22 运行规则
         Private Function Apply(ByVal rules As String,
            ByVal inputRoot As XmlElement,
@@ -211,9 +221,9 @@ Namespace ESWeb10.ESWeb10
             Dim hasMatchRng As Boolean = False
             Dim sDestTab_ForReOrder As String
             If manualFill Then
-                If (oDestTab.Style <> CESEnum_TabStyle.Eform) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
+                If (oDestTab.Style <> CESEnum_TabStyle.simple) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
             ElseIf manualApply Then
-                If (oDestTab.Style <> CESEnum_TabStyle.Eform) And Not oRule.FillManner.hasMatchOp And Not oRule.FillManner.fillAtTop Then
+                If (oDestTab.Style <> CESEnum_TabStyle.simple) And Not oRule.FillManner.hasMatchOp And Not oRule.FillManner.fillAtTop Then
                     If Rule_rngInDestTab_(manualFillRng, oDestTab) Then
                         ' Converts the selected cell to a 1-based record number, using rows for
                         ' horizontal tables and columns otherwise. Example: table rows start at 5
@@ -328,14 +338,14 @@ skipTheRule:
                     If Not hasMatchRng Then manualFillRng = Nothing
                     hasMatchRng = False
                     If manualFill Then
-                        If (oDestTab.Style <> CESEnum_TabStyle.Eform) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
+                        If (oDestTab.Style <> CESEnum_TabStyle.simple) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
                     End If
 
                     ' startR carries over only while consecutive rules fill the same list table
                     ' without a match op or fillAtTop. The previous rule may have moved it, since
                     ' Rule_FillMatch_ writes MaxRn + 1 back through its ByRef argument. Every
                     ' other case restarts at record 1.
-                    If oDestTab.Style = CESEnum_TabStyle.Eform Or oRule.FillManner.hasMatchOp Or oRule.FillManner.fillAtTop Or oDestTab.LocalName <> oLastDestTab.LocalName Then
+                    If oDestTab.Style = CESEnum_TabStyle.simple Or oRule.FillManner.hasMatchOp Or oRule.FillManner.fillAtTop Or oDestTab.LocalName <> oLastDestTab.LocalName Then
                         startR = 1
                     End If
                 Else
@@ -373,6 +383,7 @@ skipTheRule:
             Return True
         End Function
         '2012.5.24 执行规则
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function ExecURule(ByVal rules As String, ByVal ruleNames As String, ByVal thisconn As connInfo, ByVal rm As System.Resources.ResourceManager, ByRef oBaseBook As BaseBook, Optional ByRef openIds As String = "",
                                  Optional ByVal formFile As String = "") As Boolean
 
@@ -428,6 +439,7 @@ skipTheRule:
 
             Return True
         End Function
+#End If
         '2010.4.7
         Private Sub Rule_doAfterQry_(ByRef rule As cRuleQry, ByVal needFill As Boolean, ByVal fillNotMatched As Boolean, ByVal insBatch As String, ByRef hFldCleared As Dictionary(Of String, Integer), ByVal hasMatchRng As Boolean, ByRef matchRng As xlRng, ByRef startR As Integer)
             Dim sDestFlds As String = ""
@@ -491,7 +503,7 @@ skipTheRule:
                 '需要填写数据字段
                 Rule_TriggerRule(PubWeb.f_setMinus(sDestFlds, sClearFlds, ","), oDestTab, m_oRuleAgent, m_sFldsTriggerAutoId, m_sBindTabs, m_sFldsTriggerEncode, m_sBindTabsEncode)
 
-                If oDestTab.Style = CESEnum_TabStyle.Eform Then
+                If oDestTab.Style = CESEnum_TabStyle.simple Then
                     moBaseBook.showData_1_(oDestTab, (False), sDestFlds, sClearFlds, existingCol, (False), rule.IsNullLock, rule.IsUnLock)
                 ElseIf rule.FillManner.hasMatchOp Then        '如果可能匹配：
                     Me.Rule_FillMatch_(rule, hFldCleared, hasMatchRng, matchRng, startR, insBatch, fillNotMatched)
@@ -638,13 +650,13 @@ skipTheRule:
                     ' Auto-id and encode fields are merged as sets. The table is listed as bound
                     ' only when it is not an Eform.
                     PubWeb.f_mergeSet(fldsTriggerAutoId, fld.TriggerAutoId, ",")
-                    If t.style <> CESEnum_TabStyle.Eform Then
+                    If t.style <> CESEnum_TabStyle.simple Then
                         PubWeb.f_appItemToList(t.LocalName, bindTabs, ",", True)
                     End If
                 End If
                 If Not String.IsNullOrEmpty(fld.TriggerEncode) Then
                     PubWeb.f_mergeSet(fldsTriggerEncode, fld.TriggerEncode, ",")
-                    If t.style <> CESEnum_TabStyle.Eform Then
+                    If t.style <> CESEnum_TabStyle.simple Then
                         PubWeb.f_appItemToList(t.LocalName, bindTabsEncode, ",", True)
                     End If
                 End If
@@ -657,7 +669,7 @@ skipTheRule:
         ''' not checked.
         ''' </summary>
         Friend Function Rule_rngInDestTab_(ByRef rng As xlRng, ByRef t As xlTable) As Boolean
-            If t.Style = CESEnum_TabStyle.Eform Then Return False
+            If t.Style = CESEnum_TabStyle.simple Then Return False
             If rng Is Nothing Then Return False
             Dim sheetIdx As Integer = rng.sheetIdx, r1 As Integer = rng.r1, c1 As Integer = rng.c1
             Dim FldId As Integer
@@ -672,7 +684,7 @@ skipTheRule:
         Private Function xlBook_CheckCellInFld(ByVal sheetId As Integer, ByVal r1 As Integer,
                ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByRef rtfId As Integer, ByRef rtfName As String,
             Optional ByRef bt As CESEnum_BaseType = 2, _
-            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.Eform) As Object
+            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.simple) As Object
 
             Dim f As xlField = Nothing
             Dim res As Object = Me.CheckCellInFld(sheetId, r1, c1, r2, c2, f, style)
@@ -689,7 +701,7 @@ skipTheRule:
         End Function
         Friend Function CheckCellInFld(ByVal sheetId As Integer, ByVal r1 As Integer,
                ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByRef f As xlField,
-            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.Eform, Optional ByRef t0 As xlTable = Nothing, Optional ByRef singleFld As Boolean = False) As Boolean
+            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.simple, Optional ByRef t0 As xlTable = Nothing, Optional ByRef singleFld As Boolean = False) As Boolean
 
             CheckCellInFld = False
             singleFld = True
@@ -857,6 +869,7 @@ skipTheRule:
             Next
         End Sub
         '
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys,
             ByVal thisBook As BookProp,
             ByVal tsNode As XmlElement, ByRef OpenDoRule As String, ByVal sChangedFlds As String)
@@ -880,11 +893,13 @@ skipTheRule:
             GetRules(OpenDoRule, sChangedFlds, tsNode)
 
         End Sub
+#End If
 
         ''' <summary>
         ''' Picks rules whose Op list shares an item with op. The cRules overload below does the
         ''' same, so keep both in step.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetQryRules(ByRef oRules As cRuleQrys, ByRef ruleIds As String, ByVal op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "", Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
             If oRules.Count = 0 Then Exit Sub
             Dim i, iHide As Integer
@@ -908,7 +923,9 @@ skipTheRule:
                 End If
             Next
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetQryRules(ByRef oRules As cRules, ByRef ruleIds As String, ByVal op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "", Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
             If oRules.Count = 0 Then Exit Sub
             Dim i, iHide As Integer
@@ -929,7 +946,9 @@ skipTheRule:
                 End If
             Next
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetRules(ByRef rules As String, ByVal sChangedFlds As String, ByRef tsRoot As XmlElement)
             If sChangedFlds.Length > 0 Then
                 ' Pairs like "a:F3;b:F7" keep the part after the colon, giving "F3,F7". A colon at
@@ -956,10 +975,12 @@ skipTheRule:
                 End If
             End If
         End Sub
+#End If
         ''' <summary>
         ''' Each comma item is sheet:row:col, where row or col may be "n" or "a-b". Item results are
         ''' joined by commas, and cells of a range by cstSplitInV.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function getTreeParams(ByVal params As String, ByVal arrV As ArrayList, ByVal thisR As Integer, ByVal thisC As Integer) As String
 
             '格式0:n:c,0:0:c-d,0:0-2:2,0:0-2:c-d,"
@@ -1020,6 +1041,7 @@ skipTheRule:
                 End If
             Next
         End Function
+#End If
         '2010.12.8
         Private Sub expandArrV0(ByRef arrV As ArrayList, ByVal insertAt As String, ByVal sheetNo As Integer, ByVal baseRC As Integer, _
                  ByVal insertNum As Integer, ByVal match As Boolean, ByVal tpRoot As XmlElement, ByVal tId As Integer, _

@@ -41,7 +41,7 @@ Partial Public Class SelGrid
     Private Sub showDeptUsers()
         Dim i As Integer
         Dim objUsers As New ESCore3.ESUsers
-        Dim objUser As ESCore3.ESUser
+        Dim objUser As ESUser
         Dim t As String = ViewState("ids")
 
         Try
@@ -84,7 +84,7 @@ Partial Public Class SelGrid
     Private Sub showRoleUsers()
         Dim i As Integer, j As Integer, selDeptId As Integer
         Dim objUsers As ESCore3.ESUsers
-        Dim objUser As ESCore3.ESUser
+        Dim objUser As ESUser
         Dim DeptIds() As Object
         Dim ids As String = ViewState("ids")
 

@@ -9,8 +9,8 @@ Imports System
 Namespace ESWeb10.ESWeb10
 Public Class ShowRtClass
     Inherits ESBasePage
-    Dim oXml As New Xml.XmlDocument
-    Dim oMenuRoot As Xml.XmlElement
+    Dim oXml As New System.Xml.XmlDocument
+    Dim oMenuRoot As System.Xml.XmlElement
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Session("conn") Is Nothing Then
@@ -89,10 +89,10 @@ Public Class ShowRtClass
 
         ' A name already anywhere in the tree is skipped, so a later class with the same ClassName
         ' gets no node of its own.
-        Dim oMenu As Xml.XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@text=" & XPathLiteral(sMenu) & "]")
+        Dim oMenu As System.Xml.XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@text=" & XPathLiteral(sMenu) & "]")
         If oMenu Is Nothing Then
             If sFullDirectory.IndexOf(",") < 0 Then
-                Dim oChild As Xml.XmlElement = oXml.CreateElement("menu")
+                Dim oChild As System.Xml.XmlElement = oXml.CreateElement("menu")
                 oMenuRoot.AppendChild(oChild)
                 oChild.SetAttribute("text", sMenu)
                 oChild.SetAttribute("ID", sFullDirectory)
@@ -108,7 +108,7 @@ Public Class ShowRtClass
                 For i As Integer = 0 To UBound(arr)
                     subNm = arr(i)
                     If i = 0 Then
-                        Dim oChild As Xml.XmlElement = oMenuRoot.SelectSingleNode("menu[@text=" & XPathLiteral(subNm) & "]")
+                        Dim oChild As System.Xml.XmlElement = oMenuRoot.SelectSingleNode("menu[@text=" & XPathLiteral(subNm) & "]")
                         If oChild Is Nothing Then
                             oChild = oXml.CreateElement("menu")
                             oMenuRoot.AppendChild(oChild)
@@ -118,7 +118,7 @@ Public Class ShowRtClass
                         End If
                         oMenu = oChild
                     Else
-                        Dim oChild As Xml.XmlElement = oMenu.SelectSingleNode("menu[@text=" & XPathLiteral(subNm) & "]")
+                        Dim oChild As System.Xml.XmlElement = oMenu.SelectSingleNode("menu[@text=" & XPathLiteral(subNm) & "]")
                         If oChild Is Nothing Then
                             oChild = oXml.CreateElement("menu")
                             oMenu.AppendChild(oChild)
@@ -144,10 +144,10 @@ Public Class ShowRtClass
         Return "concat('" & s.Replace("'", "',""'"",'") & "')"
     End Function
 
-    Sub ShowTree(ByVal nodes As TreeNodeCollection, ByVal oMenuRoot As Xml.XmlElement, ByVal sTid As String)
+    Sub ShowTree(ByVal nodes As TreeNodeCollection, ByVal oMenuRoot As System.Xml.XmlElement, ByVal sTid As String)
         If oMenuRoot.ChildNodes.Count = 0 Then Return
         Dim oNew As TreeNode
-        For Each oMenu As Xml.XmlElement In oMenuRoot.ChildNodes
+        For Each oMenu As System.Xml.XmlElement In oMenuRoot.ChildNodes
             oNew = New TreeNodeEx
             oNew.Text = oMenu.GetAttribute("text")
             nodes.Add(oNew)

@@ -14,7 +14,7 @@ Namespace ESWeb10.ESWeb10
 ''' Failures are reported through errNumber and errDesc instead of being thrown. The template,
 ''' tables, rule lists and menu hashtables fill on first use and are never reset.
 ''' </summary>
-Public Class WebBook
+Partial Public Class WebBook
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     ' 用于web的
     ' 由于ocx与aspx之间数据传输困难，因此ws不再保留ocx所使用的系列函数，如处理对newbook、buildbook等函数的支持，
@@ -45,6 +45,7 @@ Public Class WebBook
     ''' A non-null localDba replaces the one in conn. The ESM connection is opened here, before any
     ''' other call.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByRef conn As connInfo, ByRef localDba As CLDBCommon.IDBAccessor)
         thisConn = conn
         If localDba IsNot Nothing Then
@@ -52,20 +53,25 @@ Public Class WebBook
         End If
         Call connESM_()
     End Sub
+#End If
     ''' <summary>
     ''' Also loads this instance's template from the book's RtId.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function loadFromSession(ByRef thisBookData As BookData) As BaseBook
         Dim bki As BaseBook
         bki = New BaseBook(thisConn, thisBookData, False, Nothing, False)
         SetThisBookPropOnTmp_(bki.BookProp)
         Return bki
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
+#End If
     Private Sub ResetErr_()
         errNumber = 0
         errDesc = ""
@@ -84,6 +90,7 @@ Public Class WebBook
     ''' with errNumber and errDesc set, and exceptions do not escape. COM errors keep their code;
     ''' all others become -201.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function NewBook(ByRef thisBook As BookProp, Optional ByVal userId As Integer = 0, Optional ByVal lastRepref As String = "", _
             Optional ByVal lastKK As String = "", Optional ByVal TransPara As Hashtable = Nothing, Optional ByVal noFormatConditions As Boolean = False, _
                        Optional onlyShowCompletedFlds As Boolean = False) As BaseBook
@@ -187,13 +194,16 @@ Public Class WebBook
         End Try
         Return nb
     End Function
+#End If
 
     '-- MakeTpRoot, 生成模板定义的xml(文档节点), 
     '-- TpRoot_, 移入Mod_Book_Build.Module1, 包括: Save_, LoadLayout_, MakeRcRoot_,...
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub MakeTpRoot(ByRef TpRoot As XmlElement, ByVal thisBook As BookProp)
         SetThisBookPropOnTmp_(thisBook)
         MakeTpRoot_(TpRoot, thisBook)
     End Sub
+#End If
     ''' <summary>
     ''' Builds "ruleId:seconds;" for each interval rule, multiplying minutes by 60. HInterval 5 in
     ''' min gives "&lt;RuleId&gt;:300;". Needs m_oRuleQrys, which TmpInstance_ loads.
@@ -398,7 +408,7 @@ Public Class WebBook
         Dim rtDbLocal As ESRtTableRepo
         Dim oTmprp As cTmp
         Dim oTmprps As cTmpRepo
-        Dim oTSRoot As Xml.XmlElement = Nothing
+        Dim oTSRoot As System.Xml.XmlElement = Nothing
         Dim tpRoot_xml_string As String
         Dim fldIdsHasAutoIdBeforeSave As String
         '默认，为后台cal安全检查取出原tpRoot，框架本身自动对结构进行了修改，应注意这一点
@@ -414,7 +424,7 @@ Public Class WebBook
             Err.Raise(-1, , "web 格式有误 (-2)。")
         End If
 
-        Dim doc As Xml.XmlDocument = New Xml.XmlDocument()
+        Dim doc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
         Try
             doc.LoadXml(sTpRoot)
         Catch exc As Exception
@@ -519,18 +529,18 @@ Public Class WebBook
     '-- Desc: 设置fnode的tpara属性
     '-- Modi: 10/05/03 content改为属性可单独使用, 增加树节点对其他字段值 的支持
     '-------------------------------------------------------------------------
-    Private Sub SetFNodeTPara(ByVal sSpec As String, oFNode As Xml.XmlElement)
-        Dim oDoc As New Xml.XmlDocument
+    Private Sub SetFNodeTPara(ByVal sSpec As String, oFNode As System.Xml.XmlElement)
+        Dim oDoc As New System.Xml.XmlDocument
         Dim dc As String
-        Dim cNodes As Xml.XmlNodeList
-        Dim cNode As Xml.XmlElement
-        Dim oFRoot As Xml.XmlElement
-        Dim ptors As Xml.XmlElement
+        Dim cNodes As System.Xml.XmlNodeList
+        Dim cNode As System.Xml.XmlElement
+        Dim oFRoot As System.Xml.XmlElement
+        Dim ptors As System.Xml.XmlElement
         Dim sPNames As String = ""
 
         oDoc.LoadXml(sSpec)
         oFRoot = oDoc.DocumentElement
-        ptors = CType(oFRoot.SelectSingleNode("params"), Xml.XmlElement)
+        ptors = CType(oFRoot.SelectSingleNode("params"), System.Xml.XmlElement)
         If Not ptors Is Nothing Then
             cNodes = ptors.SelectNodes("*[@paramsymbol=" & CStr(CESEnum_ValueType.field) & "]")
             For Each cNode In cNodes
@@ -668,7 +678,7 @@ Public Class WebBook
     '           as system.xml.xmlnode
 
     Private Function NewNode(ByRef PNode As XmlElement, ByVal tag As String, ByVal ParamArray atts() As Object) As XmlElement
-        Dim doc As Xml.XmlDocument
+        Dim doc As System.Xml.XmlDocument
         Dim oItem As XmlElement
         Dim ic, i As Integer
 
@@ -698,6 +708,7 @@ Public Class WebBook
     ''' Exceptions are caught and stored as -201 with their message. The method returns normally, so
     ''' callers read errNumber.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub ProcView_(ByRef thisBook As BookProp, _
                 ByRef tpRoot As XmlElement, ByRef printProp As String _
                 , ByRef inputsRoot As XmlElement _
@@ -746,7 +757,7 @@ Public Class WebBook
                     End If
                 End If
             End If
-            Dim oSheet As Xml.XmlElement
+            Dim oSheet As System.Xml.XmlElement
             ' View级属性设置 from esc3        
             If thisBook.canPrintCase Then
                 Dim shetPrintRepo = New ESSheetPropRepo()
@@ -761,10 +772,10 @@ Public Class WebBook
             End If
 
             ' ts 节点的设置
-            oSheet = CType(tpRoot.SelectSingleNode("ts"), Xml.XmlElement)
+            oSheet = CType(tpRoot.SelectSingleNode("ts"), System.Xml.XmlElement)
             Call case_setArea(oSheet, sLockFlds, sHideFlds, thisBook.IsReadOnly, thisBook.bWiIsReadOnly)  '设置表单一致性
             Dim cssNode As XmlElement
-            cssNode = CType(tpRoot.SelectSingleNode("WebContent/css"), Xml.XmlElement)
+            cssNode = CType(tpRoot.SelectSingleNode("WebContent/css"), System.Xml.XmlElement)
             If cssNode IsNot Nothing Then
                 Call setFldCss(oSheet, cssNode)  '设置表单一致性
             End If
@@ -772,8 +783,8 @@ Public Class WebBook
             '前端图表处理
             Dim bkNode As XmlElement
             Dim chartsNode As XmlElement
-            chartsNode = CType(tpRoot.SelectSingleNode("WebContent/charts"), Xml.XmlElement)
-            bkNode = CType(tpRoot.SelectSingleNode("WebContent/bk"), Xml.XmlElement)
+            chartsNode = CType(tpRoot.SelectSingleNode("WebContent/charts"), System.Xml.XmlElement)
+            bkNode = CType(tpRoot.SelectSingleNode("WebContent/bk"), System.Xml.XmlElement)
             If chartsNode IsNot Nothing Then
                 Call setSheetToNo(chartsNode, bkNode) '设置与sheet相关联的折线图的关系
             End If
@@ -781,7 +792,7 @@ Public Class WebBook
             If Not thisBook.IsReadOnly Then          ' 批量修改状态不处理格式
                 Dim stsRoot As XmlElement
                 ' 只用于获取字段格式信息，自动调整数值格式和修正字段长度时需要用到
-                stsRoot = CType(tpRoot.SelectSingleNode("WebContent/sts"), Xml.XmlElement)
+                stsRoot = CType(tpRoot.SelectSingleNode("WebContent/sts"), System.Xml.XmlElement)
                 Call setFldFormat(stsRoot, oSheet)
             End If
 
@@ -794,7 +805,9 @@ Public Class WebBook
             Exit Sub
         End Try
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function GetLinkFlds() As String
         Dim s As String = ""
         Dim ft As ESRtField
@@ -811,6 +824,7 @@ Public Class WebBook
         Next
         Return s
     End Function
+#End If
 
     '-- case_setArea 与 caseSetRc,caseSetSht 合并 有吗？
     Private Sub case_setArea(ByRef tsNode As XmlElement, ByVal sLockFlds As String, ByVal sHiddenFlds As String, _
@@ -985,6 +999,7 @@ Public Class WebBook
     ''' Hashtable.Add throws on a key already present, so this must run once per instance on an
     ''' empty maMenus. The values used are "hidden", "show" and "disable".
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealMenu(ByVal thisBook As BookProp)
 
         If thisBook.IsReadOnly = True Then
@@ -1072,9 +1087,12 @@ Public Class WebBook
         End If
 
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealRuleMenu(ByVal btnName As String, ByVal sText As String)
         maRuleMenus.Add(btnName, sText)
     End Sub
+#End If
     Private Sub dealMenu_hideAllBtn()
         maMenus.Add("btnSave", "hidden")
         maMenus.Add("btnQry", "hidden")
@@ -1088,6 +1106,7 @@ Public Class WebBook
     ''' merges the copied field keys into changedFlds per table and sets bNoClearDetail when a
     ''' non-group table received rows.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function noClear(ByVal sLastKK As String, ByVal kk As String, _
                         ByRef bNoClearDetail As Boolean, ByRef changedFlds As String) As Boolean
         ' 取消不清空属性 2007/02/22
@@ -1223,6 +1242,7 @@ Public Class WebBook
 
         Return True
     End Function
+#End If
 
     '-- 2010/09/10, 从不清空中分离出来的函数
     Private Sub TransData(ByVal TransPara As Hashtable, ByRef changedFlds As String, ByVal kk As String)
@@ -1369,6 +1389,7 @@ Public Class WebBook
     ''' "a.b" only "b" is matched, and for "a.b.c" also only "b". Returns Nothing and leaves tab
     ''' unchanged when nothing matches.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFldObj(ByVal FldName As String, tabs As ESRtTables, ByRef tab As ESRtTable) As ESRtField
         Dim isFull As Boolean
         Dim t, f As Integer
@@ -1414,11 +1435,13 @@ Public Class WebBook
         tab = tsT
         Return tsF
     End Function
+#End If
 
     ''' <summary>
     ''' Clears clientHash and fills clientHash("treeSpec") for tree-select fields that have a tree,
     ''' and for every dynamic field.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetTreeInfo(ByRef clientHash As Hashtable, ByRef tpRoot As XmlElement, ByRef tsNode As XmlElement)
         clientHash.Clear()
         Dim oSNode As XmlElement
@@ -1469,6 +1492,7 @@ Public Class WebBook
             End If
         Next
     End Sub
+#End If
 
     ''' <summary>
     ''' Entries are keyed "tree,fieldId", and the first entry wins. The value is [fieldId, list],
@@ -1533,6 +1557,7 @@ gotTreeFilterInfo:
 
     End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Enum clickedBtnSave
         '- 保存按钮点击状态
         '    notClicked = 0: 未点击
@@ -1540,6 +1565,7 @@ gotTreeFilterInfo:
         notClicked = 0
         clicked = 1
     End Enum
+#End If
 End Class
 
 End Namespace

@@ -4,7 +4,7 @@ Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 
 Namespace ESWeb10.ESWeb10
-    Public Class WebPubFunc
+    Partial Public Class WebPubFunc
         Public Shared m_sVer As String = "1.0.0"
 
         ''' <summary>
@@ -13,6 +13,7 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="name"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetSettings(ByVal name As String, Optional defaultV As Object = Nothing) As Object
             Dim val As Object = System.Configuration.ConfigurationManager.AppSettings.Item(name)
             If val IsNot Nothing Then Return val
@@ -20,7 +21,9 @@ Namespace ESWeb10.ESWeb10
 
             Return ""
         End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetRequest(request As HttpRequest, name As String, Optional defaultV As Object = Nothing) As Object
 
             Dim val = request.QueryString(name)
@@ -29,6 +32,7 @@ Namespace ESWeb10.ESWeb10
 
             Return val
         End Function
+#End If
 
 
         ''' <summary>
@@ -40,6 +44,7 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="key"></param>
         ''' <param name="val"></param>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SaveCookie(request As HttpRequest, response As HttpResponse, name As String, key As String, val As String, Optional path As String = "")
             If request.Cookies.Item(name) IsNot Nothing AndAlso String.IsNullOrEmpty(request.Cookies(name).Item(key)) = False AndAlso request.Cookies(name).Item(key).Equals(val) = True Then
                 Exit Sub
@@ -50,6 +55,7 @@ Namespace ESWeb10.ESWeb10
             response.Cookies.Item(name).Expires = Now.AddYears(1)
 
         End Sub
+#End If
 
         ''' <summary>
         ''' 获取保存的cookie的值，如果为nothing，返回默认值
@@ -59,6 +65,7 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="key"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetCookie(request As HttpRequest, name As String, key As String, Optional defaultV As String = "") As String
             Dim res As String = defaultV
             If request.Cookies.Item(name) IsNot Nothing AndAlso String.IsNullOrEmpty(request.Cookies.Item(name).Item(key)) = False Then
@@ -67,7 +74,9 @@ Namespace ESWeb10.ESWeb10
 
             Return res
         End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub LinkStyle(page As Page, styleLink As String)
             Dim linkObj As HtmlLink
             linkObj = New HtmlLink()
@@ -78,7 +87,9 @@ Namespace ESWeb10.ESWeb10
 
             page.Header.Controls.Add(linkObj)
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub LinkJs(page As Page, jsUrl As String)
             Dim jsObj As HtmlGenericControl
             jsObj = New HtmlGenericControl
@@ -87,18 +98,22 @@ Namespace ESWeb10.ESWeb10
             jsObj.Attributes.Add("src", page.ResolveClientUrl(jsUrl))
             page.Header.Controls.Add(jsObj)
         End Sub
+#End If
 
         ''' <summary>
         ''' 获取一个加载js的版本号，我们需要页面上加载相同版本号的js与css
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetSrcVer() As String
 
             Return "?v=" & m_sVer
 
         End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SetSrcVer(v As String)
 
             If String.IsNullOrEmpty(v) Then Exit Sub
@@ -107,6 +122,7 @@ Namespace ESWeb10.ESWeb10
             End If
 
         End Sub
+#End If
 
     End Class
 End Namespace

@@ -21,7 +21,7 @@ Public Class Appfunc_dataFilter
     End Sub
 
     Private Sub InitApp(ByVal DataFilter As String)
-        Dim myXmlDoc As New Xml.XmlDocument
+        Dim myXmlDoc As New System.Xml.XmlDocument
         ' With no resolver, LoadXml fetches no external DTDs or entities named in the session
         ' string.
         myXmlDoc.XmlResolver = Nothing
@@ -31,8 +31,8 @@ Public Class Appfunc_dataFilter
         If DataFilter = "" Then
         Else
 
-            Dim myXmlNode As Xml.XmlElement
-            Dim myXmlparentNode As Xml.XmlElement
+            Dim myXmlNode As System.Xml.XmlElement
+            Dim myXmlparentNode As System.Xml.XmlElement
             myXmlDoc.LoadXml(DataFilter)
             myXmlparentNode = myXmlDoc.DocumentElement
             For Each myXmlNode In myXmlparentNode.ChildNodes
@@ -236,9 +236,9 @@ Public Class Appfunc_dataFilter
     End Sub
 
     Private Function MarkFilter() As String
-        Dim myXmlDoc As New Xml.XmlDocument
+        Dim myXmlDoc As New System.Xml.XmlDocument
         Dim rtfdtName, rtfName, rtfType, rtfdtOp, RtOp1, rtfdtId, rtfId, Value1, Value2, datatype, itemdata As String
-        Dim myXmlNode, myXmlCond As Xml.XmlElement
+        Dim myXmlNode, myXmlCond As System.Xml.XmlElement
         Dim ctrDropdl As New DropDownList
         Dim txtV1 As New TextBox
         Dim txtV2 As New TextBox

@@ -31,7 +31,7 @@ Namespace ESWeb10.ESWeb10
         ''' 账簿
         ''' </summary>
         ''' <remarks></remarks>
-        Private moBaseBook As instBaseBook.BaseBook
+        Private moBaseBook As BaseBook
 
         ''' <summary>
         ''' 扩展行数

@@ -29,7 +29,7 @@ Namespace ESWeb10.ESWeb10
         Private m_oTmpWord As ESTmpWord
         Private m_oTmpWordRepo As New ESTmpWordRepo
         Private m_sPicPath As String
-        Private m_oRtTabs As ESRtTablesWord
+        Private m_oRtTabs As CLDBESCore_X64.ESRtTablesWord
         Private m_oRtTabs_1 As ESRtTables
         Private m_hPic As Dictionary(Of String, String)
 

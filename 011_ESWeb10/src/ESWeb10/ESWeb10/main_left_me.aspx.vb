@@ -1,7 +1,7 @@
 Option Explicit On
 
 Imports System.Data.SqlClient
-Imports Interop.CoESOakLib
+Imports CoESOakLib
 Imports ClESNfs.cNfItems
 Imports CLDBCommon
 Imports System.Web.UI

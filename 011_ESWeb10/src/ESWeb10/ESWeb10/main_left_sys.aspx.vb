@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports Interop.CoESOakLib
+Imports CoESOakLib
 Imports CLDBCommon
 Imports System.Web.UI
 

@@ -21,7 +21,7 @@ Public Class openLink
     Dim thisBook As BookProp
     Dim thisBookKey As String
     Dim mhBookDatas As Hashtable
-    Dim moTpRoot As Xml.XmlElement
+    Dim moTpRoot As System.Xml.XmlElement
     Dim moBaseBook As BaseBook
 
     Protected Sub Page_Init1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
@@ -75,8 +75,8 @@ Public Class openLink
 
                 ecm.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
 
-                Dim oDoc As Xml.XmlDocument
-                oDoc = New Xml.XmlDocument
+                Dim oDoc As System.Xml.XmlDocument
+                oDoc = New System.Xml.XmlDocument
                 ' The template is stored encrypted. moTpRoot must be set before GetVal runs.
                 oDoc.LoadXml(PubWeb.Decrypt(thisBookData.TpXml, PubWeb.esSec_op.Tpxml))
                 moTpRoot = oDoc.DocumentElement
@@ -448,7 +448,7 @@ closeWin:
 
         Dim r1 As Long
         Dim c1 As Long
-        Dim fld As Xml.XmlElement
+        Dim fld As System.Xml.XmlElement
         Dim extro As String
 
         r1 = r

@@ -47,9 +47,9 @@ Partial Public Class popupList
     Private moSOp As New ArrayList
     Private moSValue As New ArrayList
     Private t As ESRtTable
-    Private f As ESRtTables.ESRtTable.ESRtField
+    Private f As ESRtField
     Private m_sListFill As String
-    Private m_oFldStd As ESRtTables.ESRtTable.ESRtField.ESRtFldStd = Nothing
+    Private m_oFldStd As ESRtFldStd = Nothing
     Private sOrdByFld As String = ""
     Private iOrdBy As Long = 0
     Private m_bCallByTodoBatch As Boolean = False

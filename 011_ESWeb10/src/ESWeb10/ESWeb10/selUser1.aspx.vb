@@ -91,11 +91,11 @@ Partial Public Class selUser1
                 ' is shown only if it can be reached from that parent through departments in this
                 ' list.
                 If t = 0 Then
-                    sParthash = "T_" & CType(colDepts.Item(t), ESCore3.ESDept).SuperId
+                    sParthash = "T_" & CType(colDepts.Item(t), ESDept).SuperId
                 End If
                 ' Both ids and parent ids get the "T_" prefix so they share one key space. The
                 ' tree node values carry the same prefix.
-                Call buildTree(oHash, "T_" & CType(colDepts.Item(t), ESCore3.ESDept).Id, "T_" & CType(colDepts.Item(t), ESCore3.ESDept).SuperId, CType(colDepts.Item(t), ESCore3.ESDept).Name)
+                Call buildTree(oHash, "T_" & CType(colDepts.Item(t), ESDept).Id, "T_" & CType(colDepts.Item(t), ESDept).SuperId, CType(colDepts.Item(t), ESDept).Name)
             Next
 
             Dim oNode As nodeValue = oHash.Item(sParthash)
@@ -222,8 +222,8 @@ Partial Public Class selUser1
             For i = 0 To colDepts.Count - 1
                 ' Duplicates are checked by display name, so two departments with the same name
                 ' produce one entry.
-                If cboDept.Items.FindByText(CType(colDepts.Item(i), ESCore3.ESDept).Name) Is Nothing Then
-                    cboDept.Items.Add(New ListItem(CType(colDepts.Item(i), ESCore3.ESDept).Name, CType(colDepts.Item(i), ESCore3.ESDept).Id))
+                If cboDept.Items.FindByText(CType(colDepts.Item(i), ESDept).Name) Is Nothing Then
+                    cboDept.Items.Add(New ListItem(CType(colDepts.Item(i), ESDept).Name, CType(colDepts.Item(i), ESDept).Id))
                 End If
 
             Next

@@ -5,7 +5,7 @@ Imports WebPubFunc
 Imports ESCalCln10
 Namespace ESWeb10.ESWeb10
 Partial Public Class sysSelectDepts
-    Inherits ESBasePage.ESBasePage
+    Inherits ESBasePage
     Private m_bNoMulti As Boolean = True
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 

@@ -1,4 +1,4 @@
-Imports ESCal3.ESUser
+Imports ESUser
 Imports ESCMServer.ESBaseClass
 Imports System.Drawing
 Imports System.Web.UI

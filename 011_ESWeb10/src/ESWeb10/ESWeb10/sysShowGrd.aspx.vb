@@ -205,7 +205,7 @@ Public Class sysShowGrd
     '生成部门列表
     Private Sub BuildGrdDepts(ByVal sCurPage As String, ByVal sSorExp As String)
         Dim idx As Integer
-        Dim dept As ESDept = New ESCore3.ESDept
+        Dim dept As ESDept = New ESDept
         Dim depts As ESDepts = New ESCore3.ESDepts
         Dim row As DataRow
         Dim t As DataTable = New DataTable
@@ -240,7 +240,7 @@ Public Class sysShowGrd
 
             If depts.Count > 0 Then
                 For idx = 0 To depts.Count - 1
-                    Dim dept1 As ESCore3.ESDept = depts.Item(idx)
+                    Dim dept1 As ESDept = depts.Item(idx)
                     If dept1.No <> "_out" And dept1.No <> "_root" Then
                         row = t.NewRow
                         row(0) = dept1.No
@@ -384,7 +384,7 @@ Public Class sysShowGrd
             End If
             For idx = 0 To users.Count - 1
                 row = t.NewRow
-                Dim user1 As ESCore3.ESUser = users.Item(idx)
+                Dim user1 As ESUser = users.Item(idx)
                 row(0) = user1.Id
                 row(1) = user1.Name
                 row(2) = user1.Login

@@ -4,7 +4,7 @@ Imports System.Web.UI
 
 Namespace ESWeb10.ESWeb10
 Public Class sysUser
-    Inherits ESWeb.ESBasePage
+    Inherits ESBasePage
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If IsPostBack = False Then
@@ -182,7 +182,7 @@ nextLoop:
     End Sub
     Private Sub BuildSuperUsers()
         Dim oUsers As New ESCore3.ESUsers
-        Dim oUser As ESCore3.ESUser
+        Dim oUser As ESUser
         Dim oListItem As ListItem
         Dim i, userId As Integer
         Dim repo As New ESCore3.ESUserRepo
@@ -229,7 +229,7 @@ nextLoop:
         End Try
     End Sub
     Private Sub showData()
-        Dim oUser As New ESCore3.ESUser
+        Dim oUser As New ESUser
         Dim oHome As New ESCore3.ESHome
         Dim oHomeRepo As New ESCore3.ESHomeRepo
         Dim repo As New ESCore3.ESUserRepo
@@ -337,7 +337,7 @@ nextLoop:
             oHome = Nothing
         End Try
     End Sub
-    Private Sub showSuperInfo(ByVal oUser As ESCore3.ESUser)
+    Private Sub showSuperInfo(ByVal oUser As ESUser)
         Dim userId As Integer
         Dim mgrType As ESCore3.CESEnum_MgrType
         Dim i As Integer
@@ -370,7 +370,7 @@ nextLoop:
                 End If
             Next
 
-            Dim oDept As New ESCore3.ESDept
+            Dim oDept As New ESDept
             Dim repoDept As New ESCore3.ESDeptRepo
 
             Try
@@ -403,7 +403,7 @@ nextLoop:
 
         superState()
     End Sub
-    Private Sub showRoleInfo(ByVal oUser As ESCore3.ESUser, ByVal isBuiltInUser As Boolean)
+    Private Sub showRoleInfo(ByVal oUser As ESUser, ByVal isBuiltInUser As Boolean)
         Dim i As Integer
         Dim userRolesStr As String = ","
         Dim repo As New ESCore3.ESUserRepo
@@ -440,8 +440,8 @@ nextLoop:
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOk.Click
         Dim userRepo As New ESCore3.ESUserRepo
         Dim deptRepo As New ESCore3.ESDeptRepo
-        Dim oUser As New ESCore3.ESUser
-        Dim oDept As New ESCore3.ESDept
+        Dim oUser As New ESUser
+        Dim oDept As New ESDept
         Dim errDesc As String
         Dim sMsg As String
 
@@ -622,7 +622,7 @@ nextLoop:
 
         Return True
     End Function
-    Private Function checkOtpAuth(ByRef oUser As ESCore3.ESUser, ByRef sMsg As String) As Boolean
+    Private Function checkOtpAuth(ByRef oUser As ESUser, ByRef sMsg As String) As Boolean
         Dim bUnbind As Boolean
         Dim bBind As Boolean
         Dim oOtpAuth
@@ -690,7 +690,7 @@ nextLoop:
             oOtpAuth = Nothing
         End Try
     End Function
-    Private Function setSuper(ByRef oUser As ESCore3.ESUser) As Boolean
+    Private Function setSuper(ByRef oUser As ESUser) As Boolean
         Dim mgrType As ESCore3.CESEnum_MgrType
         Dim roleId As Integer = 0
         Dim deptId As Integer = 0
@@ -733,7 +733,7 @@ nextLoop:
         ViewState("pwdSet") = True
     End Sub
     Protected Sub showRoleDep()
-        Dim oUser As New ESCore3.ESUser
+        Dim oUser As New ESUser
         Dim repo As New ESCore3.ESUserRepo
         Dim i, j As Integer
 

@@ -7,11 +7,17 @@ Imports ESCal
 Imports System.Xml
 Imports System.Runtime.InteropServices
 Imports System.Math
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTsNode As XmlElement       '模板<ts>
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public msPrintProp As String '打印属性，如:宽高
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oTabs As xlTables
+#End If
     '==========================================================================
     '　函数：　expandArrV0_setMergeC
     '　功能:   根据r,c坐标,设置VArray合并属性
@@ -87,6 +93,7 @@ Partial Public Class BaseBook
     '　功能:  删除行列, insert flag:[C|R]
     '　返回:
     '==========================================================================
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub delRC(ByVal insertFlag As String, _
                         ByRef delNum As Integer, _
                 Optional ByRef baseRc As Integer = 0, _
@@ -240,6 +247,7 @@ Partial Public Class BaseBook
             End If
         End Try
     End Sub
+#End If
 
 
 

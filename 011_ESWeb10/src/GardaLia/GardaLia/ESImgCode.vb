@@ -1,6 +1,6 @@
 Imports Microsoft.VisualBasic
 Imports System
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 ''' <summary>
 ''' All settings and results are Shared, so every caller in the process reads and writes the same
 ''' fields. Code and Img hold the output of the most recent CreateImg call.

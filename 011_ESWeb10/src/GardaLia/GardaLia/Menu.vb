@@ -3,7 +3,7 @@ Imports System.Web.UI
 Imports System.Text
 Imports System
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Public Class Menu
 
     ''' <summary>

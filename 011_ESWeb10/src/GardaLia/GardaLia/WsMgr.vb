@@ -10,7 +10,7 @@ Imports ClESNfs
 Imports ESBasePrint
 Imports System.Data.SqlClient
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 ''' <summary>
 ''' Holds the attributes of one XML element, name to value. Reading an attribute the element lacks
 ''' throws KeyNotFoundException.

@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Partial Public Class popupSign
 
     '''<summary>

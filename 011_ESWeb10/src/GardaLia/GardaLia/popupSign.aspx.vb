@@ -5,14 +5,14 @@ Imports ESCal.Define
 Imports ES.Data.Models
 Imports GardaLia.GardaLia.inc
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Public Class popupSign
     Inherits ESBasePage
 
     ''' <summary>
     ''' Fields from here to the region end are never read by the code shown on this page.
     ''' </summary>
-    Private thisBookData As ESCal.Define.BookData
+    Private thisBookData As BookData
     Private mhBookDatas As System.Collections.Hashtable
     Private moArrv As System.Collections.ArrayList
 

@@ -4,11 +4,11 @@ Imports System.Web.UI.WebControls
 Imports ESCal.Define
 Imports GardaLia.GardaLia.inc
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Public Class popupTree
     Inherits ESBasePage
 
-    Private thisBookData As ESCal.Define.BookData
+    Private thisBookData As BookData
     Private thisBook As BookProp '20061128
     Private mhBookDatas As System.Collections.Hashtable
     Private moArrv As System.Collections.ArrayList

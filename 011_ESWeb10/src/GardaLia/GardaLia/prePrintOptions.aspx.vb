@@ -1,4 +1,4 @@
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Public Class prePrintOptions
     Inherits ESBasePage
 

@@ -51,7 +51,7 @@ Namespace ESWeb10.ESWeb10
             Dim sCellId As String
             For Each oRcNode In oNodes
                 With oRcNode
-                    lTableIndex = CInt((CType(.ParentNode, Xml.XmlElement)).GetAttribute("i"))
+                    lTableIndex = CInt((CType(.ParentNode, System.Xml.XmlElement)).GetAttribute("i"))
                     lRow = CInt(.GetAttribute("y"))
                     lCol = CInt(.GetAttribute("x"))
                     sCellId = joinId(lTableIndex, lRow, lCol)
@@ -82,7 +82,7 @@ Namespace ESWeb10.ESWeb10
                 oNodes = moCsRoot.SelectNodes("//y")
                 For Each oRcNode In oNodes
                     With oRcNode
-                        lTableIndex = CInt((CType(.ParentNode, Xml.XmlElement)).GetAttribute("i"))
+                        lTableIndex = CInt((CType(.ParentNode, System.Xml.XmlElement)).GetAttribute("i"))
                         lRow = CInt(.GetAttribute("y"))
                         lCol = CInt(.GetAttribute("x"))
                         moCalculator.getNeedCalCellsByParam(lTableIndex, lRow, lCol, mhFormulaCells)

@@ -10,9 +10,15 @@ Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
     Dim sgWSKCfx6A As BookProp '工作簿属性
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As ArrayList '所有sheet的values内容
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhResult As Hashtable
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private DhDSLOYbDl As ErrInfo      '错误
+#End If
     Private UdiSM0F8q5 As connInfo ''连接参数
 
     Private y3ASUkfBhP As xlTables

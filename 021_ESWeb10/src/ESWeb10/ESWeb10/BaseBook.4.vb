@@ -25,9 +25,13 @@ Imports ESBA
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
     '选项
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private UdiSM0F8q5 As connInfo
+#End If
     Private Mg6Sx2cRpg As ESRtTables
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private y3ASUkfBhP As xlTables
+#End If
     Private EsoSPlnyAe As IPushResult
     Private geUSGJl3Wj As ESSignRcInfos
 
@@ -36,7 +40,7 @@ Partial Public Class BaseBook
     ''' moArrV(c)(d)(e). Changes go straight into that Hashtable, so the next reads of this cell see
     ''' them.
     ''' </summary>
-    Private Sub V6sl3QNdfU(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As Xml.XmlElement, Optional ByVal h As String = "00")
+    Private Sub V6sl3QNdfU(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As System.Xml.XmlElement, Optional ByVal h As String = "00")
         '某一个单元格属性设置
         Dim cellProps As Hashtable   '某一个单元格的set属性
         Dim fldId As String

@@ -12,7 +12,9 @@ Imports CLDBCommon
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Y2SSopIHnn As CLDBCommon.IDBAccessor
+#End If
     Private eZcSRqCkxX As Boolean
 
     Private Sub SaveKeyFieldPos(ByRef oProp_ _

@@ -7,9 +7,13 @@ Imports ESCal3.ESCls3
 Imports ESCal3.ESCal3
 
 Namespace ESWeb10.ESWeb10
-    Public Class ESDebug
+    Partial Public Class ESDebug
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public msMsg As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public m_sb As StringBuilder
+#End If
         Sub New()
             m_sb = New StringBuilder
         End Sub
@@ -35,7 +39,7 @@ Namespace ESWeb10.ESWeb10
         End Function
     End Class
 
-    Public Class ESFormat
+    Partial Public Class ESFormat
         Private m_htFmt As Hashtable
 
         ''' <summary>
@@ -70,11 +74,15 @@ Namespace ESWeb10.ESWeb10
             End If
         End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal sFldId As String, ByRef sV As String, ByRef sTxt As String)
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal tpRoot As XmlElement, ByVal sh As Integer, ByVal r As Long, ByVal c As Long, ByRef sV As String, ByRef sTxt As String)
         End Sub
+#End If
 
         ''' <summary>
         ''' Returns 0 when the id is unknown or its element lacks the attribute. A non-numeric

@@ -2,7 +2,7 @@ Imports ESCalCln10
 
 
 Namespace ESWeb10.ESWeb10
-Public Module ESVbPub2
+Partial Public Module ESVbPub2
     Public Sub AddLog(ByRef thisConn As connInfo, ByVal funcName As String, ByVal desc As String)
         ' Entries are always tagged with the Web application and the Log type.
         Dim thisLog As New ESLogItem(funcName, desc, CESEnum_AppNo.Web, CESEnum_LogType.Log)

@@ -15,12 +15,14 @@ Namespace ESWeb10.ESWeb10
 ''' Serves the pick list of one target cell. InitStd must run before the list is read. GetGrpData
 ''' fills m_grpFldIdx and m_grpData, which the filter building reads later.
 ''' </summary>
-Public Class EsPopList
+Partial Public Class EsPopList
 
 #Region "列表单元格弹出列表"
 	'依据RtFieldId和Pos(字段排列和位移)获得封装相关信息的目标单元格的数据有效性列表的弹出列表的数据
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Public m_err As New CesError
+#End If
 
 	Dim m_conn As connInfo
 	Dim m_thisBook As BookProp
@@ -28,7 +30,7 @@ Public Class EsPopList
 
 	Dim m_arrV As ArrayList  '变化Id记录数组
 	Dim m_stdName As String  '处理的标准名称
-	Dim m_stdList As ESBase.ESStdList
+	Dim m_stdList As ESStdList
 	Dim m_stdListRepo As New ESStdListRepo
 	Dim m_stdTreeRepo As New ESStdTreeRepo
 	Dim m_res As System.Resources.ResourceManager = Global.ESWeb10.Resources.res.ResourceManager
@@ -45,8 +47,8 @@ Public Class EsPopList
 
 	Private m_row As Integer, m_col As Integer
 	Private m_tpDoc As New XmlDocument
-	Private m_tpRoot As Xml.XmlElement  '当前Tp的Xml信息中，处理视图的表元素的根节点，如为主表是它本身，如果是子表，是那个parent节点
-	Private m_filterDoc As New Xml.XmlDocument
+	Private m_tpRoot As System.Xml.XmlElement  '当前Tp的Xml信息中，处理视图的表元素的根节点，如为主表是它本身，如果是子表，是那个parent节点
+	Private m_filterDoc As New System.Xml.XmlDocument
 	Private m_tpXmlFlow As String = ""
 	Private m_tpXmlSelf As String = ""
 	Private m_filterSpec As String = ""
@@ -68,7 +70,7 @@ Public Class EsPopList
 		m_tpDoc.LoadXml(sTpXml)
 		m_tpRoot = m_tpDoc.DocumentElement
 	End Sub
-	Sub SetTpRoot(ByVal xml As Xml.XmlElement)
+	Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
 		m_tpRoot = xml
 	End Sub
 	Sub InitForCase(ByVal arrV As ArrayList, ByVal r As Integer, ByVal c As Integer, ByVal filter As String)
@@ -367,7 +369,7 @@ Public Class EsPopList
 	''' empty field spec falls back to the standard's own specs and returns before any filter Xml is
 	''' built.
 	''' </summary>
-	Private Function GetFilterSpec(ByRef rtTabs As ESBase.ESRtTables, ByRef filterSpec As String, Optional ByRef strExpSpec As String = "") As Boolean
+	Private Function GetFilterSpec(ByRef rtTabs As ESRtTables, ByRef filterSpec As String, Optional ByRef strExpSpec As String = "") As Boolean
 		If EnsureStdList() = False Then Return False
 
 		'基本逻辑：如果条件没有定义或者标准不接受服务器的过滤定义(DotNetSP)，则使用客户端的定义
@@ -409,11 +411,11 @@ Public Class EsPopList
 	''' </summary>
 	Private Sub BuildFilterXml()
 		Dim arrFs, filterV
-		Dim tmpTLNode, tmpFLNode, tmpFLFNode, valNode As Xml.XmlElement
+		Dim tmpTLNode, tmpFLNode, tmpFLFNode, valNode As System.Xml.XmlElement
 		Dim ptr As Integer
-		Dim listRoot As Xml.XmlElement = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_LIST)
+		Dim listRoot As System.Xml.XmlElement = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_LIST)
 
-		Dim domain As Xml.XmlElement = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & Me.m_fldId & "']"), Xml.XmlElement)
+		Dim domain As System.Xml.XmlElement = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & Me.m_fldId & "']"), System.Xml.XmlElement)
 		Dim isGrp As Boolean
 		If domain.Attributes.GetNamedItem(ESCONST.g_EO_Xml_ELName_fList_Filter_FilterOnLine) IsNot Nothing Then
 			Dim filterOnLine As String
@@ -424,14 +426,14 @@ Public Class EsPopList
 				filterV = Split(m_extFilter, "|") '目前仅允许外部过滤定义中只有一个标准！！！
 
 				Dim fldName As String
-				Dim listElItm As Xml.XmlElement
+				Dim listElItm As System.Xml.XmlElement
 				Dim treeParams As String
 
 				For ptr = 0 To UBound(arrFs)
 					fldName = CStr(arrFs(ptr))
-					tmpTLNode = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & fldName & "']"), Xml.XmlElement)
+					tmpTLNode = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & fldName & "']"), System.Xml.XmlElement)
 
-					listElItm = CType(tmpTLNode.ParentNode, Xml.XmlElement)
+					listElItm = CType(tmpTLNode.ParentNode, System.Xml.XmlElement)
 					isGrp = (listElItm.GetAttribute(ESCONST.g_EO_Xml_ELName_Type) = 4)
 
 					Dim listFid As String '该参数含义：根据当前列表所在的表信息计算的定义的筛选条件
@@ -439,7 +441,7 @@ Public Class EsPopList
 
 					' A second source field with the same list_fid reuses the existing fld node,
 					' so their values collect under one node.
-					tmpFLNode = CType(listRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & listFid & "']"), Xml.XmlElement) '表定义的Fld节点
+					tmpFLNode = CType(listRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & listFid & "']"), System.Xml.XmlElement) '表定义的Fld节点
 					If tmpFLNode Is Nothing Then
 						tmpFLNode = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_E_fld)
 						listRoot.AppendChild(tmpFLNode)
@@ -456,7 +458,7 @@ Public Class EsPopList
 							tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_ListType, 1)
 						End If
 					Else
-						tmpFLFNode = CType(tmpFLNode.ChildNodes(0), Xml.XmlElement)
+						tmpFLFNode = CType(tmpFLNode.ChildNodes(0), System.Xml.XmlElement)
 					End If
 
 					If IsArray(filterV) Then
@@ -480,7 +482,7 @@ Public Class EsPopList
 									tmpFLNode.AppendChild(tmpFLFNode)
 									tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_Type, CStr(i + 1))
 								Else
-									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), Xml.XmlElement)
+									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), System.Xml.XmlElement)
 								End If
 							End If
 
@@ -623,9 +625,9 @@ Public Class EsPopList
 			If m_tpXmlSelf = "" Then
 				c = m_tpXmlFlow '跑状态迁移处理流程时，使用它
 			Else
-				Dim tmpDoc As New Xml.XmlDocument
-				Dim selfRoot As Xml.XmlElement, flowRoot As Xml.XmlElement
-				Dim lastNode As Xml.XmlNode
+				Dim tmpDoc As New System.Xml.XmlDocument
+				Dim selfRoot As System.Xml.XmlElement, flowRoot As System.Xml.XmlElement
+				Dim lastNode As System.Xml.XmlNode
 
 				tmpDoc.LoadXml(m_tpXmlSelf)
 				selfRoot = tmpDoc.DocumentElement

@@ -1,5 +1,5 @@
 Namespace ESWeb10.ESWeb10
-Public Class EsPubFunc
+Partial Public Class EsPubFunc
 
     Public Shared Function F_NumToDate(x As Object, Optional fmt As Integer = 0, Optional timeFmt As CESEnum_TimeFmt = 0) As String
         If IsNumeric(x) = False Then

@@ -12,8 +12,10 @@ Imports System.Web.UI
 Imports ES.Web.Util
 
 Namespace ESWeb10.ESWeb10
-Public Class EsWebCore
+Partial Public Class EsWebCore
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Const cstRegKey As String = "SOFTWARE\Cynoren\ES2016"
+#End If
     ''' <summary>
     ''' Returns "" when the key under HKLM is missing or reading throws. The key is opened
     ''' read-only.
@@ -33,6 +35,7 @@ Public Class EsWebCore
         End Try
         Return regValue
     End Function
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function Login(ByRef thisConn As connInfo, ByVal session As System.Web.SessionState.HttpSessionState, _
                                     ByVal httpServer As HttpServerUtility, _
                                     ByRef errDesc As String, _
@@ -42,15 +45,15 @@ Public Class EsWebCore
                                     Optional ByVal esServerName As String = "", _
                                     Optional ByVal db As String = "", _
                                     Optional ByVal verCode As String = "", _
-                                    Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.eLET_NoErr) As Boolean
+                                    Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.kLoginNoError) As Boolean
 
         Dim thisRm As ResourceManager = res.ResourceManager
         Try
             Dim RepoUser As ESCal.ESUserConnRepo = New ESUserConnRepo
-            Dim ApplyConnInfo As ESCal3.CESTypeConnApplyInfo = New ESCal3.CESTypeConnApplyInfo()
-            Dim GetConnRet As ESCal3.CESTypeConnRet = New ESCal3.CESTypeConnRet()
+            Dim ApplyConnInfo As CESTypeConnApplyInfo = New CESTypeConnApplyInfo()
+            Dim GetConnRet As CESTypeConnRet = New CESTypeConnRet()
             Dim appNo As CESEnum_AppNo = CESEnum_AppNo.eAPP_WEB
-            Dim csState As ESCal3.CESTypeConnState
+            Dim csState As CESTypeConnState
 
 
             ApplyConnInfo.AppNo = appNo 'Web端
@@ -107,6 +110,7 @@ Public Class EsWebCore
         End Try
         Return True
     End Function
+#End If
     '登录成功后的初始化
     Public Shared Sub AfterLogin(ByRef thisConn As connInfo, ByVal addLog As Boolean, _
         ByVal session As System.Web.SessionState.HttpSessionState, Optional ByVal path As String = "", Optional ByVal getLoginOtherInfo As Boolean = True)
@@ -343,8 +347,8 @@ Public Class EsWebCore
     ''' <summary>
     ''' 根据stdId设置stdInfo
     ''' </summary>
-    Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESCal.ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESCal.ESRtFldStd
-        Dim rtSt As ESCal.ESRtFldStd
+    Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESRtFldStd
+        Dim rtSt As ESRtFldStd
         If stdType = CESEnum_StdType.eESStdId Then
             rtSt = f.FldStdList.ItemById(stdNameOrId)
         Else
@@ -358,7 +362,7 @@ Public Class EsWebCore
     ''' 根据stdId设置stdInfo
     ''' </summary>
     Public Shared Sub SetFldStdInfoOnDynamic(ByVal f As xlField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType)
-        Dim rtSt As ESCal.ESRtFldStd
+        Dim rtSt As ESRtFldStd
         Dim i As Integer
         If stdType = CESEnum_StdType.eESStdId Then
             For i = 0 To f.m_oFldStdList.Count - 1

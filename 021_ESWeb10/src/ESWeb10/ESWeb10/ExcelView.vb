@@ -3,7 +3,7 @@ Imports System.Web.UI.HtmlControls
 Imports ESWeb10.ESWeb10
 Imports CLDBCommon
 Namespace ESWeb10.ESWeb10
-Public Class ExcelView
+Partial Public Class ExcelView
 
     ''' <summary>
     ''' 获得标准td样式

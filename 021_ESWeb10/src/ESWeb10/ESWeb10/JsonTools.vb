@@ -3,7 +3,7 @@ Namespace ESWeb10.ESWeb10
 ''' <summary>
 ''' [摘　要] 定义JSON数据操作相关的一组方法和结构的定义。
 ''' </summary>
-Public Class JsonTools
+Partial Public Class JsonTools
 
 #Region "XML与JSON数据格式互换 - 专门用于SQLXML网关产生的数据， 转换为前端可用的JSON数据"
 
@@ -15,21 +15,21 @@ Public Class JsonTools
     ''' <history>
     ''' 2015-04-30 重构
     ''' </history>
-    Public Shared Function Xml2Json(ByVal node As Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
-        Dim attrColl As Xml.XmlAttributeCollection = node.Attributes
+    Public Shared Function Xml2Json(ByVal node As System.Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
+        Dim attrColl As System.Xml.XmlAttributeCollection = node.Attributes
         Dim arrNodeEnum As IEnumerator
         Dim arrAttrEnum As IEnumerator = attrColl.GetEnumerator
         Dim sb As New System.Text.StringBuilder
         Dim attrName As String
         Dim attrValue As String
-        Dim nodes As Xml.XmlNodeList
+        Dim nodes As System.Xml.XmlNodeList
         Dim i As Integer
         Dim sbChild As System.Text.StringBuilder
         Dim temp As String
 
         While arrAttrEnum.MoveNext
-            attrName = CType(arrAttrEnum.Current, Xml.XmlAttribute).Name
-            attrValue = CType(arrAttrEnum.Current, Xml.XmlAttribute).Value
+            attrName = CType(arrAttrEnum.Current, System.Xml.XmlAttribute).Name
+            attrValue = CType(arrAttrEnum.Current, System.Xml.XmlAttribute).Value
             'CData标记转换为JSON不支持的字符
             If needESC Then
                 attrValue = attrValue.Replace("<![CDATA[", "\[<\[")
@@ -56,8 +56,8 @@ Public Class JsonTools
             While arrNodeEnum.MoveNext
                 If sbChild.Length > 0 Then sbChild.Append(",")
 
-                If TypeOf arrNodeEnum.Current Is Xml.XmlText Then
-                    temp = CType(arrNodeEnum.Current, Xml.XmlText).Data
+                If TypeOf arrNodeEnum.Current Is System.Xml.XmlText Then
+                    temp = CType(arrNodeEnum.Current, System.Xml.XmlText).Data
                     'CData标记转换为JSON不支持的字符
                     If needESC Then
                         temp = temp.Replace("<![CDATA[", "\[<\[")
@@ -68,7 +68,7 @@ Public Class JsonTools
                     sbChild.Append("{""TXT"":""").Append(temp).Append("""}")
                 Else
                     ' Any child that is not XmlText must be an XmlElement, or this cast throws.
-                    sbChild.Append(Xml2Json(DirectCast(arrNodeEnum.Current, Xml.XmlElement), needESC))
+                    sbChild.Append(Xml2Json(DirectCast(arrNodeEnum.Current, System.Xml.XmlElement), needESC))
                 End If
             End While
 

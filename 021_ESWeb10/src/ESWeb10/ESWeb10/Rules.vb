@@ -12,9 +12,13 @@ Imports ESRelativeDB10
 
 
 Namespace ESWeb10.ESWeb10
-Public Class Rules
+Partial Public Class Rules
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errNumber As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errDesc As String
+#End If
     '-------------------------------------------------------------------------------------
     Private mDebug As ESDebug 'For Debug method 
     Private rm As System.Resources.ResourceManager
@@ -39,7 +43,9 @@ Public Class Rules
     ''' 格式 | 连接 例如 B1|cstFields, B1|cstExprr,B2|cstRange
     ''' </summary>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Const cstSplitInV As String = "#####"
+#End If
 
     ''' <summary>
     ''' g_s_rule 用于记录映射值，先保存，后exec规则,exec后及时清空
@@ -225,8 +231,8 @@ Public Class Rules
         Dim r2start As Integer = 1
         bEnd1 = False '是否进行了一次清空数据
         If isCheck Then '执行校验规则时，需要判断是否需要清除原数据区，如需要则进行清除
-            If s.Style <> CESEnum_TabStyle.styleSingleCell And oQ.FillManner.HasMatchOp Then bEnd1 = setWorkingExAll(rng, s)
-        ElseIf isLoad And s.Style <> CESEnum_TabStyle.styleSingleCell And Not oQ.FillManner.HasMatchOp And Not oQ.FillManner.FillAtTop AndAlso setWorkingExAll(rng, s) Then
+            If s.Style <> CESEnum_TabStyle.simple And oQ.FillManner.HasMatchOp Then bEnd1 = setWorkingExAll(rng, s)
+        ElseIf isLoad And s.Style <> CESEnum_TabStyle.simple And Not oQ.FillManner.HasMatchOp And Not oQ.FillManner.FillAtTop AndAlso setWorkingExAll(rng, s) Then
             '加载时，过滤值到表头之前需判断是否需要清除原始数据区
             '执行了清除操作，则新值从表头之后开始填充，防止原有数据被覆盖
             r2start = IIf(s.Style = CESEnum_TabStyle.styleEntry, rng.r1 - s.rng.r1 + 1, rng.c1 - s.rng.c1 + 1)
@@ -343,12 +349,12 @@ NextRule:
                 ' to that rule alone.
                 If bEnd1 = False Then rng = Nothing   '调用后及时删除区域变量
                 bEnd1 = False
-                If isCheck AndAlso s.Style <> CESEnum_TabStyle.styleSingleCell And oQ.FillManner.HasMatchOp Then
+                If isCheck AndAlso s.Style <> CESEnum_TabStyle.simple And oQ.FillManner.HasMatchOp Then
                     bEnd1 = setWorkingExAll(rng, s)
                 End If
                 ' r2start keeps its offset only while consecutive rules fill the same table
                 ' without match or fill-at-top. Otherwise filling restarts at row 1.
-                If s.Style = CESEnum_TabStyle.styleSingleCell Or oQ.FillManner.HasMatchOp Or oQ.FillManner.FillAtTop Or (s.LocalName <> sTab) Then
+                If s.Style = CESEnum_TabStyle.simple Or oQ.FillManner.HasMatchOp Or oQ.FillManner.FillAtTop Or (s.LocalName <> sTab) Then
                     r2start = 1
                 End If
             Else
@@ -520,7 +526,7 @@ NextRule:
                 Call AppendTriggerRules(PubWeb.f_setMinus(intoT, ReplaceToList, ESConst.cstMESepa), s, ag, chgRecalcFlds, chgClearFlds, chgRelClearFlds, chgRelClearToFlds)
 
                 ' Dispatch by fill kind: single cell, match on keys, or plain replace.
-                If s.Style = CESEnum_TabStyle.styleSingleCell Then
+                If s.Style = CESEnum_TabStyle.simple Then
                     thisBook.FillSingleTab(s, False, intoT, ReplaceToList, matchFld, False, q.IsNullLock, q.IsUnLock)
                 ElseIf q.FillManner.HasMatchOp Then
                     DealTabByMatch(q, rowChanged, bEnd1, rng, y, fillingT, b1)
@@ -690,13 +696,13 @@ NextRule:
                 If Not String.IsNullOrEmpty(fld.TriggerAutoId) Then
                     PubWeb.f_mergeSet(autoIdFlds, fld.TriggerAutoId, ESConst.cstMESepa)
                     ' Single-cell tables add their fields but not their table name.
-                    If oTab.Style <> CESEnum_TabStyle.styleSingleCell Then
+                    If oTab.Style <> CESEnum_TabStyle.simple Then
                         PubWeb.f_appItemToList(oTab.LocalName, autoIdTabs, ESConst.cstMESepa, True)
                     End If
                 End If
                 If Not String.IsNullOrEmpty(fld.TriggerEncode) Then
                     PubWeb.f_mergeSet(encodeFlds, fld.TriggerEncode, ESConst.cstMESepa)
-                    If oTab.Style <> CESEnum_TabStyle.styleSingleCell Then
+                    If oTab.Style <> CESEnum_TabStyle.simple Then
                         PubWeb.f_appItemToList(oTab.LocalName, encodeTabs, ESConst.cstMESepa, True)
                     End If
                 End If
@@ -710,7 +716,7 @@ NextRule:
     Friend Function setWorkingExAll(ByRef rng As xlRng, ByRef t As xlTable) As Boolean
         ' Nothing returned from a Boolean function is False. A single-cell table or a missing
         ' range never counts as a working area.
-        If t.Style = CESEnum_TabStyle.styleSingleCell Then Return Nothing
+        If t.Style = CESEnum_TabStyle.simple Then Return Nothing
         If rng Is Nothing Then Return Nothing
 
         'setworkingcellExpanded -> workareaNull
@@ -730,8 +736,8 @@ NextRule:
 
     Private Function setWorkingCell(ByVal sheetIdx As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer,
                                     ByRef fldId As Integer, ByRef fldName As String,
-                                    Optional ByRef baseType As CESEnum_BaseType = CESEnum_BaseType.baseString,
-                                    Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.styleSingleCell) As Object
+                                    Optional ByRef baseType As CESEnum_BaseType = CESEnum_BaseType.esBaseTypeString,
+                                    Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.simple) As Object
         Dim oFld As xlField = Nothing
         Dim result As Object
         result = FindField(sheetIdx, r1, c1, r2, c2, oFld, tabStyle)
@@ -749,7 +755,7 @@ NextRule:
 
     Friend Function FindField(ByVal sheetIdx As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer,
                               ByRef oFld As xlField,
-                              Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.styleSingleCell,
+                              Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.simple,
                               Optional ByRef oTab As xlTable = Nothing,
                               Optional ByRef inside As Boolean = False) As Boolean
         Dim found As Boolean = False
@@ -896,7 +902,7 @@ NextRule:
         Next
     End Sub
 
-    Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys, thisBook As ESCM10.BookProp, ByVal tsNode As XmlElement, ByRef OpenDoRule As String, sChangedFlds As String)
+    Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys, thisBook As BookProp, ByVal tsNode As XmlElement, ByRef OpenDoRule As String, sChangedFlds As String)
 
 
         ' The operation follows the book state: new gives caseenter, read-only gives caseread, and

@@ -4,7 +4,7 @@ Imports ESCal10.ESWeb10
 Imports ESCalCln10
 
 Namespace ESWeb10.ESWeb10
-Public Module SimpleQry
+Partial Public Module SimpleQry
 
 
     '查询部门

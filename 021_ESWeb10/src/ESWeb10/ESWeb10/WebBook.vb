@@ -11,20 +11,30 @@ Namespace ESWeb10.ESWeb10
 ''' Opens or creates a case and builds its layout and data XML and its menus. Failures are reported
 ''' through errNumber and errDesc rather than thrown.
 ''' </summary>
-Public Class WebBook
+Partial Public Class WebBook
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errNumber As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errDesc As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public WorkDir As String
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public maMenus As New Hashtable
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public maRuleMenus As New Hashtable
+#End If
 
     Private m_conn As connInfo
     Private m_DBAccessor As IDBAccessor
     Private m_ESM As New cESM
     Private m_Tmp As cTmp
-    Private m_newall As ESMetaObj.ESRtTables
-    Private m_tdic As New Dictionary(Of String, ESMetaObj.ESRtField)
+    Private m_newall As ESRtTables
+    Private m_tdic As New Dictionary(Of String, ESRtField)
 
     Private m_QueryRules As cRuleQrys
 
@@ -34,10 +44,12 @@ Public Class WebBook
     Private m_InsertRules As New cRules 'obselete
     Private m_ShowDetails As ArrayList
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Enum clickedBtnSave
         notClicked = 0
         clicked = 1
     End Enum
+#End If
 
     ''' <summary>
     ''' The connection is opened here, so every instance is tied to one local database key.
@@ -368,7 +380,7 @@ Public Class WebBook
                 Err.Raise(mytmp.ErrNumber, , mytmp.ErrDescription)
             End If
 
-            m_newall = New ESMetaObj.ESRtTables
+            m_newall = New ESRtTables
             myall = New ESRtTableRepo()
             Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
             m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
@@ -461,7 +473,7 @@ Public Class WebBook
 
             If lstTabEles.Count > 0 Then
                 Dim eleAttPro As XmlElement
-                Dim fld As ESMetaObj.ESRtField
+                Dim fld As ESRtField
                 For Each note As XmlElement In lstTabEles
                     eleAttPro = note
                     fld = m_newall.FindFld(CInt(eleAttPro.GetAttribute("fieldid")))
@@ -509,11 +521,11 @@ Public Class WebBook
 
         rdo = m_DBAccessor.ExecQuery("select * from esrtrule where RuleType=0 and rtid='" & Replace(rtid, "'", "''") & "' ", params, Nothing)
 
-        Dim fld As ESMetaObj.ESRtField
+        Dim fld As ESRtField
         Dim mytableid As String
         Dim myfldkey As String
         Dim myfieldid As String
-        Dim t As ESMetaObj.ESRtTable
+        Dim t As ESRtTable
         Dim mystdspec As String
         Dim myfldstd As ESMetaObj.ESRtFldStd
         Using rdo
@@ -811,9 +823,9 @@ Public Class WebBook
     ''' Ids of linked fields in table order, joined by semicolons, for example 4;9.
     ''' </summary>
     Private Function getLinkFlds() As String
-        Dim fld As ESMetaObj.ESRtField
+        Dim fld As ESRtField
         Dim s As String = ""
-        Dim t As ESMetaObj.ESRtTable
+        Dim t As ESRtTable
         Dim tbIndex As Integer
         Dim fldIndex As Integer
 
@@ -1065,7 +1077,7 @@ Public Class WebBook
         End If
 
         ' Reloads the table definitions and replaces the copy cached by InitRtCode.
-        m_newall = New ESMetaObj.ESRtTables
+        m_newall = New ESRtTables
         Dim myall As New ESRtTableRepo()
         Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
         m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
@@ -1113,7 +1125,7 @@ Public Class WebBook
         '用于返回需要写的正确的sizeflds
         Dim ChangedDict As New Dictionary(Of String, String)
         Dim params As New CLDBCommon.cESParams
-        Dim thisFldObj As ESMetaObj.ESRtField
+        Dim thisFldObj As ESRtField
 
         '对于clientAdd进来的客户端Changed域，首先进行拆分
         If Len(changedFlds) > 0 Then
@@ -1127,7 +1139,7 @@ Public Class WebBook
         End If
 
         Dim arrFlds() As String
-        Dim thistable As ESMetaObj.ESRtTable
+        Dim thistable As ESRtTable
         Dim lnFld As Integer
         Dim fldIndex As Integer
 
@@ -1239,8 +1251,8 @@ Public Class WebBook
     Private Sub trandealwithRuleClear(ByVal transHash As Hashtable, ByRef changedFlds As String, ByVal tranKK As String)
         Dim words() As String '
         Dim dbCon As Boolean
-        Dim thisFld As ESMetaObj.ESRtField
-        Dim td As New ESMetaObj.ESRtTable()
+        Dim thisFld As ESRtField
+        Dim td As New ESRtTable()
         Dim transKeyId_n_FldId As Dictionary(Of String, String)
         Dim SrcChgFlds As New Dictionary(Of String, String)
         transKeyId_n_FldId = New Dictionary(Of String, String)
@@ -1380,12 +1392,12 @@ Public Class WebBook
     ''' numeric key is compared with field ids, anything else with field names. The first match over
     ''' all tables wins. When nothing matches, tab is left unchanged and Nothing is returned.
     ''' </summary>
-    Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESMetaObj.ESRtTables, ByRef tab As ESMetaObj.ESRtTable) As ESMetaObj.ESRtField
+    Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESRtTables, ByRef tab As ESRtTable) As ESRtField
         Dim fatherFld As String = ""
         Dim ff As Boolean = False
         Dim tabIdx, fldIdx As Integer
-        Dim f_tab As ESMetaObj.ESRtTable
-        Dim f_fld As ESMetaObj.ESRtField
+        Dim f_tab As ESRtTable
+        Dim f_fld As ESRtField
         Dim thisFldName As String
         If InStr(FldName, "_") > 0 Then
             ff = True
@@ -1432,7 +1444,7 @@ Public Class WebBook
         If nl.Count = 0 Then Exit Sub
 
         Dim i As Integer
-        Dim f As ESMetaObj.ESRtField
+        Dim f As ESRtField
         Dim fldNode As XmlElement
         Dim fStyle As editStyle
         Dim fFldStds As ESMetaObj.ESRtFldStds
@@ -1442,7 +1454,7 @@ Public Class WebBook
             fStyle = CInt(fldNode.GetAttribute("edtstyle"))
             myfield = New ES.Field(fldNode)
             If fStyle = editStyle.dynamic Then
-                Dim myTable As ESMetaObj.ESRtTable
+                Dim myTable As ESRtTable
                 myTable = m_newall.Item(fldNode.ParentNode.Attributes.Item("tableId").Value)
                 f = myTable.Fields.Item(fldNode.GetAttribute("fieldid"))
                 fFldStds = f.FldStdList
@@ -1493,8 +1505,8 @@ Public Class WebBook
             Dim str2() As String
             Dim i As String
             Dim myTpField As ES.Field
-            Dim myESRtField As ESMetaObj.ESRtField
-            Dim thisTable As ESMetaObj.ESRtTable
+            Dim myESRtField As ESRtField
+            Dim thisTable As ESRtTable
             Dim thisStd As ESMetaObj.ESRtFldStd
             Dim isStdnomatch As Boolean
             str2 = tpara.Split(",")

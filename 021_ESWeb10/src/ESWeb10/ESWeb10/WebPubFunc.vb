@@ -9,13 +9,15 @@ Namespace ESWeb10.ESWeb10
 	''' Shared helpers for Web Forms pages: settings, query values, cookies, head links and the
 	''' cache-busting suffix for static files.
 	''' </summary>
-	Public Class WebPubFunc
+	Partial Public Class WebPubFunc
 
 		''' <summary>
 		''' This is shared by every request in the application domain, so a SetSrcVer call changes
 		''' the suffix for all pages.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared m_sVer As String = "20250213911"
+#End If
 		''' <summary>
 		''' When the setting is absent and no default is given, this returns "" rather than Nothing.
 		''' </summary>
@@ -101,7 +103,7 @@ Namespace ESWeb10.ESWeb10
 End Namespace
 
 Namespace ESWeb10.ESWeb10.inc
-	Public Module mainfunc
+	Partial Public Module mainfunc
 		''' <summary>
 		''' Returns the first "xhid" value. This throws when the collection has no "xhid" entry.
 		''' </summary>
@@ -207,10 +209,10 @@ Namespace ESWeb10.ESWeb10.inc
 		''' element for a class wins and later ones are ignored. A missing attribute gives the key
 		''' "". Every child node must be an element.
 		''' </summary>
-		Public Function getOpsHash(rcRoot As Xml.XmlElement) As Hashtable
-			Dim cpls As Xml.XmlNodeList
-			Dim cpl As Xml.XmlElement
-			Dim elm As Xml.XmlElement
+		Public Function getOpsHash(rcRoot As System.Xml.XmlElement) As Hashtable
+			Dim cpls As System.Xml.XmlNodeList
+			Dim cpl As System.Xml.XmlElement
+			Dim elm As System.Xml.XmlElement
 			Dim ht As New Hashtable
 			Dim fmly As String
 			Dim arr As ArrayList
@@ -271,6 +273,7 @@ Namespace My.Resources
 	End Module
 End Namespace
 
+#If DUPLICATE_COPY Then ' My.Settings is built from 011's My folder
 Namespace My
 	<Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),
 	 Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "11.0.0.0"),
@@ -334,6 +337,7 @@ Namespace My
 		End Property
 	End Module
 End Namespace
+#End If
 
 Namespace Internals
 	Class StringListParser

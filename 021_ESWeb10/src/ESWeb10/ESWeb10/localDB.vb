@@ -3,7 +3,7 @@ Imports CLDBCommon
 Imports ESCal3
 
 Namespace ESWeb10.ESWeb10
-Public Class localDB
+Partial Public Class localDB
     Private Const cnESOaRoleId As String = "80411"
     ''' <summary>
     ''' Yes, reformulated and reference values are all stored as strings.

@@ -4,7 +4,7 @@ Imports ES.ESCore10
 Imports System.Xml
 Imports CLDBCommon
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
     Private wb As BookProp
 
@@ -12,13 +12,17 @@ Partial Public Class BaseBook
     ''' 数组存所有单元格值
     ''' </summary>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As ArrayList
+#End If
 
     ''' <summary>
     ''' 存放各个工作表信息的集合
     ''' </summary>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
+#End If
 
     Private m_udtErrInfo As ErrInfo
 

@@ -1,11 +1,19 @@
 Imports System.Xml
 Namespace ESWeb10.ESWeb10.ES
-Public Class Table
+Partial Public Class Table
     Private m_tableNode As XmlElement    '模板文件中,表节点
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared MAIN_TABLE As Short = 1
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared ROW_DEATIL_TABLE As Short = 2
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared COL_DEATIL_TABLE As Short = 3
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared CROSS_TABLE As Short = 4
+#End If
     Sub New(ByVal tableNode As XmlElement)
         m_tableNode = tableNode
     End Sub
@@ -16,15 +24,21 @@ Public Class Table
     End Property
 
 End Class
-Public Class Field
+Partial Public Class Field
     Private m_fieldTableNode As XmlElement    '字段节点的父节点:表节点
     Private m_fieldNode As XmlElement        '模板文件中,字段节点
     Private m_table As Table
     Private m_fieldId As String
     Private m_tabId As Integer
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared PLAIN_FIELD As Short = 0
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared CROSS_TABLE_ROW As Short = 1
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared CROSS_TABLE_COLUMN As Short = 2
+#End If
 
     Sub New(ByVal templateRoot As XmlElement, ByVal fieldId As String)
         m_fieldId = fieldId
@@ -142,63 +156,173 @@ End Class
 End Namespace
 
 Namespace ESWeb10.ESWeb10
-Public Class xlField
+Partial Public Class xlField
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public fldId As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public FldName As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public LocalName As String 'FldName is Local
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public BaseType As CESEnum_BaseType
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public TimeFmt As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public LocType As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public sheetId As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public headMark As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public stdName As String       'base type
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public hasFormula As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public notNull As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public notNullPrompt As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public l As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public isLock As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public isHidden As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkType As Enum_LinkType
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkRtId As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkRtName As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkUrl As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkPara As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkEditMode As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public triggerRule As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkRtSql As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public linkRtAciU As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public stdObject     'for field std (c500 list)
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public TreeSeparateFill As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public StdId As String            '如果自动填充值需要指定一个枚举的std值，可以通过设置此属性。注意，设置此属性时，StdType应设置为SpecEnumItem。
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public StdType As CESEnum_StdType
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public StdFilter As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public StdFilterSpec As String '用于repChange事件的过滤指定,这对于list放大显示时有意义
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public StdMia As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ListFill As String         'used for list type of std, like c500 list,defined by sys user
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public NoClear As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public isMerge As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mergeDependFld As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public multiSelList As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Parent As Object 'XlTable
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public EditStyle As editStyle
+#End If
     Private L0rng As New xlRng
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_Rng As New xlRng
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oFldStdList As ESRtFldStds
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public opCondSpec As String 'used by grid,in fact,used for column
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oFldIdBinds As ESRtFldStdBindList
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public isUrl As Boolean 'for esdatagrid Only
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Is2dBarcode As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public IsSignature As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public InputFingerPrint As Boolean
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public RtnTypeOnFpMatched As CESEnum_RtnTypeOnFpMatched
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public RtnOnFpMatched As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public RtnOnFpMatchFail As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ScopeOfFpMatch As CESEnum_ScopeOfFpMatch
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public RtfIdForFpMatch As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public FldMeanForFpMatch As CESEnum_FldMeanForFpMatch
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public TriggerAutoId As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public TriggerEncode As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public SpecialBaseType As Integer
+#End If
 
     Public Property rng0() As xlRng
         Get
@@ -221,24 +345,48 @@ Public Class xlField
     End Function
 
 End Class
-Public Class xlTable
+Partial Public Class xlTable
     Private m_tabId As Integer 'tabid属性值
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public TabName As String    '表名
+#End If
     Private m_localName As String 'LocalName,tabName is Local
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Style As CESEnum_TabStyle    '表类型
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public rng0 As New xlRng    '原始位置
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public rng As New xlRng     '扩展后的位置矩阵
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public RecNum0 As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public RecNum As Integer    '记录个数
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public iStep As Integer    '一个记录占几行
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public SheetId As Integer   '所在的工作表索引号
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public IsCross As Boolean
+#End If
     Private m_fields As New Collection 'xlFields
     Private m_extDownward As Integer
     Private m_extRightward As Integer
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public fldsList As String  '表域id集合
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public MaxRn As Integer     '最大可扩展行数
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public required As Boolean  '是否要求输入/扫描
+#End If
     Public Property tabId() As Integer
         Get
             Return m_tabId
@@ -264,6 +412,7 @@ Public Class xlTable
             Return Me.m_fields.Count
         End Get
     End Property
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property fld(ByVal indexBaseOneOrName) As xlField
         Get
             ' Any numeric value, including a string such as "3", is taken as a 1-based position
@@ -276,6 +425,7 @@ Public Class xlTable
             Return Nothing
         End Get
     End Property
+#End If
     Friend Sub AddField(ByVal field As xlField)
         ' Fields are keyed by LocalName. Adding a second field with the same LocalName throws.
         Me.m_fields.Add(field, field.LocalName, Nothing, Nothing)
@@ -304,7 +454,7 @@ Public Class xlTable
     End Function
 
 End Class
-Public Class xlTables
+Partial Public Class xlTables
     Private m_tables As New Collection
 
     Public Function Count() As Integer
