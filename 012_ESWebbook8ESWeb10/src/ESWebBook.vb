@@ -146,7 +146,7 @@ Public Class ESWebBook
             oBook.DeleteRcFile(rcDir)
 
             If Not String.IsNullOrEmpty(oBook.BookProp.WiId) Then
-                PubWeb.f_appItemToList(oBook.BookProp.WiId, rcWiId, ",", True)
+                pubfunc.f_appItemToList(oBook.BookProp.WiId, rcWiId, ",", True)
             End If
             If (Not String.IsNullOrEmpty(rcWiId)) Then
                 Dim imm As New ImMsg

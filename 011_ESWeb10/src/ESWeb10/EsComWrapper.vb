@@ -11,13 +11,10 @@ Partial Public Class EsComWrapper
   ''' <summary>
   ''' The caller's reference is kept and released once on Dispose.
   ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Sub New(ByRef comObj As Object)
     m_comObj = comObj
   End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Protected Overridable Sub Dispose(ByVal disposing As Boolean)
     If Not Me.m_disposedValue Then
       If Not m_comObj Is Nothing Then
@@ -28,16 +25,13 @@ Partial Public Class EsComWrapper
     ' time.
     Me.m_disposedValue = True
   End Sub
-#End If
 
   ' A derived class should not be able to override this method.
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Sub Dispose() Implements IDisposable.Dispose
     ' Do not change this code.  Put cleanup code in Dispose(ByVal disposing As Boolean) above.
     Dispose(True)
     GC.SuppressFinalize(Me)
   End Sub
-#End If
 
 End Class
 End Namespace

@@ -10,12 +10,10 @@ Namespace ESWeb10
     Partial Public Class ImMsg
         Public tag As String
         Public msgType As CESEnum_IMmsgType
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Enum CESEnum_IMmsgType
             msgGeneral = 0  '一般消息
             msgEsop = 1     'ES操作 该类型下 esop有效
         End Enum
-#End If
 
         Public fromJid As String
         Public fromDisp As String
@@ -30,7 +28,6 @@ Namespace ESWeb10
         Public backWi As String
         Public stopSesIds As String
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Enum CESEnum_IMesop
             esopNone = 0
             esopLogin = 1   '登录
@@ -44,8 +41,6 @@ Namespace ESWeb10
             esopTerminateIP = 9 'ES终止ip
             esopUntreadWi = 10 '作废流程
         End Enum
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function ToXml() As String
             Dim xmldoc As New XmlDocument
             Dim xmlele As XmlElement
@@ -83,7 +78,6 @@ L1:
             ToXml = ""
             Resume L0
         End Function
-#End If
 
         ''' <summary>
         ''' 代理发送提交流程指令到esServer，该方法只在web下使用，用于通知服务器可以进行流程调度
@@ -91,7 +85,6 @@ L1:
         ''' <param name="thisConn"></param>
         ''' <param name="wiIds">需要提交的流程号，以';'分割</param>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SendWiMsg2ESServer(ByVal thisConn As ESWeb10.connInfo, ByVal wiIds As String)
             If String.IsNullOrEmpty(wiIds) Then Exit Sub
 
@@ -111,9 +104,7 @@ L1:
             End Try
 
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function GetWiMsg2ESServer(ByVal thisConn As ESWeb10.connInfo, ByVal wiIds As String) As String
             If String.IsNullOrEmpty(wiIds) Then Return ""
 
@@ -132,7 +123,6 @@ L1:
             Return ToXml()
 
         End Function
-#End If
 
         ''' <summary>
         ''' 通知ESserver终止指定的会话 
@@ -140,7 +130,6 @@ L1:
         ''' <param name="thisConn"></param>
         ''' <param name="sesIds">需要终止的会话id，以';'分割</param>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SendSesTerminateMsg2ESServer(ByVal thisConn As ESWeb10.connInfo, ByVal sesIds As String)
             If String.IsNullOrEmpty(sesIds) Then Exit Sub
 
@@ -172,10 +161,8 @@ L1:
             End Try
 
         End Sub
-#End If
 
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Shared Function conJid(ByVal uid As String, ByVal server As String, Optional ByVal db As String = "", Optional ByVal sesId As String = "", Optional ByVal ip As String = "", Optional ByVal localPort As Long = 0) As String
             conJid = ""
             Dim jid As String = ""
@@ -190,7 +177,6 @@ L1:
 
             conJid = jid
         End Function
-#End If
 
     End Class
 End Namespace

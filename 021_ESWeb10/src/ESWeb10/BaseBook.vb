@@ -16,9 +16,7 @@ Imports ESCommon10
 Namespace ESWeb10
 Namespace ESWeb10
 Partial Public Class BaseBook
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTsNode As System.Xml.XmlElement
-#End If
     Private moXLTables As xlTables
 
     ''' <summary>

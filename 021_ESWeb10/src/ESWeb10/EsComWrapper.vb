@@ -26,24 +26,38 @@ Namespace ESWeb10
         ''' The wrapper keeps the object passed in until Dispose hands it to
         ''' PubWeb.ReleaseComObject.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByRef comObj As Object)
             m_obj = comObj
         End Sub
+#End If
+#End If
+#End If
+#End If
+#End If
 
         ''' <summary>
         ''' The flag limits release to one time; later calls only set it again.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
             If Not Me.disposed AndAlso m_obj IsNot Nothing Then
                 ESWeb10.PubWeb.ReleaseComObject(m_obj)
             End If
             Me.disposed = True
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
             Dispose(True)
             GC.SuppressFinalize(Me)
         End Sub
+#End If
 
     End Class
 End Namespace

@@ -75,6 +75,7 @@ Partial Public Class ImMsg
     End Sub
 
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ToXml() As String
         Dim docX As New XmlDocument
         Dim root As XmlElement
@@ -121,7 +122,9 @@ L1:
         ToXml = ""
         Resume L0
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub SendWiMsg2ESServer(thisConn As ESWeb10.connInfo, wiIds As String)
         ' An empty list sends nothing. Any error while building or sending is swallowed, so the
         ' caller is never told the message failed.
@@ -136,7 +139,9 @@ L1:
         Catch ex As Exception
         End Try
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetWiMsg2ESServer(thisConn As ESWeb10.connInfo, wiIds As String) As String
         If (String.IsNullOrEmpty(wiIds)) Then Return ""
         ' This overwrites the shared fields on Me. backWi and stopSesIds are not set here, so
@@ -154,7 +159,9 @@ L1:
         End With
         Return Me.ToXml()
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub SendSesTerminateMsg2ESServer(thisConn As ESWeb10.connInfo, sesIds As String)
         If (String.IsNullOrEmpty(sesIds)) Then Return
         Try
@@ -183,12 +190,14 @@ L1:
         End Try
 
     End Sub
+#End If
 
     ''' <summary>
     ''' Server is added only when db is set, and ip:port only when sesId is set. Example: uid "7",
     ''' server "s", db "d", sesId "42" gives "7@s/d/42"; with db empty it gives "7@/42". An empty
     ''' uid drops the "@".
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function conJid(uid As String, server As String, Optional db As String = "", Optional sesId As String = "", Optional ip As String = "", Optional localPort As Long = 0) As String
         Dim res As String = ""
         If uid <> "" Then res = uid + "@"
@@ -209,6 +218,7 @@ L1:
         conJid = res
 
     End Function
+#End If
 
 
 End Class

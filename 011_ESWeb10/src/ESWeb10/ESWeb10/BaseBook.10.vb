@@ -175,7 +175,6 @@ Partial Public Class BaseBook
         If mhAutoPostbackCells.Count > 0 Then setTdAtt_AutoChg()
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetAutoPostbackCells()
         ' The table is cleared first so a repeat call does not keep flags from an earlier state.
         ' Each source below adds its own bit to the same per-cell entry.
@@ -192,7 +191,6 @@ Partial Public Class BaseBook
         GetAutoChgByEncode()
 
     End Sub
-#End If
 
     Private Sub setTdAtt_AutoChg()
         If mhAutoPostbackCells.Count = 0 Then Exit Sub

@@ -260,7 +260,6 @@ Namespace ESWeb10.ESWeb10
                 Next
             End If
         End Sub
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub GetNeedCalOnRCNode(ByVal oRcNode As System.Xml.XmlElement, Optional ByVal onlyCalBlank As Boolean = True)
             Dim vLines, vLine As ArrayList
             Dim sheetNo, col1, col2, row, row1, row2 As Integer
@@ -301,7 +300,6 @@ Namespace ESWeb10.ESWeb10
                 Next
             End With
         End Sub
-#End If
         Private Sub GetNeedCalParamOnRng(ByVal iSheetNo As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer)
             Dim row, col As Integer
             Dim strId As String
@@ -364,7 +362,6 @@ Namespace ESWeb10.ESWeb10
                 Next
             Next
         End Sub
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub CalFormulas()
             '计算需计算的公式单元格，并更新 mhResult
             If mhFormulaCells.Count = 0 Then
@@ -375,14 +372,12 @@ Namespace ESWeb10.ESWeb10
             ' mhResult across calls.
             mhFormulaCells.Clear()
         End Sub
-#End If
 #End Region
 #Region "On Save"
         ''' <summary>
         ''' Tables shown in data definition are written to the local database first, so the auto
         ''' numbers are created from current values. No fields are refreshed when no IDs come back.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub CalFormulasOnAutoIdsBeforeSave(ByRef resArrV As ArrayList)
             If Me.BookProp.IsReadOnly Then
                 Return
@@ -428,12 +423,10 @@ Namespace ESWeb10.ESWeb10
             ' as it was.
             resArrV = Me.ArrVResult
         End Sub
-#End If
         ''' <summary>
         ''' This follows the same steps as CalFormulasOnAutoIdsBeforeSave but does not recalculate
         ''' or return the value array.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub ApplyRulesOnAutoIdsBeforeSave()
             If Me.BookProp.IsReadOnly Then
                 Return
@@ -467,7 +460,6 @@ Namespace ESWeb10.ESWeb10
             End If
             showDataOnFlds(sIDs, False, True, True, False, False)
         End Sub
-#End If
 #End Region
 
 #Region "GetTables()"

@@ -410,7 +410,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="hasMatchRng">是否使用匹配范围</param>
         ''' <param name="rngLimit"></param>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function xl_2_localDb(Optional ByVal detailTabs As String = "", Optional ByVal hasMatchRng As Boolean = False, Optional ByRef rngLimit As xlRng = Nothing) As Boolean
             On Error GoTo L1
 
@@ -453,7 +452,6 @@ L1:
             End If
             Resume L0
         End Function
-#End If
         ''' <summary>
         ''' 把单条记录表填充到数据库
         ''' </summary>

@@ -105,7 +105,6 @@ Partial Public Class BaseBook
     ''' 检查单元格是否有效（非空）
     ''' </summary>
     ''' <param name="bIsValid">是否有效</param><param name="SheetNo">无效单元格工作表下标（如果有效则为-1）</param><param name="errSpec">错误信息</param>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ValidNotNull_(ByRef bIsValid As Boolean, ByRef SheetNo As Integer, ByRef errSpec As ArrayList) As Boolean
         Dim msg As String = ""
 
@@ -156,7 +155,6 @@ eh:
         assignErr(m_err, Err.Number, Err.Description, "valid not null")
         Return False
     End Function
-#End If
 
     Private Function ValidNotNull_1_(ByRef t As xlTable, ByRef fld As xlField, ByRef pp As String, ByRef errSpec As ArrayList) As Boolean
         Dim oPs As New CLDBCommon.cESParams
@@ -306,7 +304,7 @@ eh:
                     baseType = CESEnum_BaseType.Attachment Then
                         ' Each cleared picture or attachment is queued as "name:row:col" in a
                         ' comma list. Its stored row is deleted after the loop, once per entry.
-                        PubWeb.f_appItemToList(val & ":" & nRow & ":" & nCell, sIdPicSrc, ",", True)
+                        pubfunc.f_appItemToList(val & ":" & nRow & ":" & nCell, sIdPicSrc, ",", True)
                     End If
                     val = ""
                     If arrCol("src") IsNot Nothing Then

@@ -143,7 +143,7 @@ Namespace ESWeb10.ESWeb10
             fldList = ""
             While en.MoveNext()
                 With en.Current
-                    PubWeb.f_appItemToList(CStr(.key & ":" & .value), fldList, ";", True)
+                    pubfunc.f_appItemToList(CStr(.key & ":" & .value), fldList, ";", True)
                 End With
             End While
             ' Stored values are shown, then formulas run, and only then are rules applied, so
@@ -263,7 +263,7 @@ Namespace ESWeb10.ESWeb10
             fldList = ""
             While en.MoveNext()
                 With en.Current
-                    PubWeb.f_appItemToList(CStr(.key & ":" & .value), fldList, ";", True)
+                    pubfunc.f_appItemToList(CStr(.key & ":" & .value), fldList, ";", True)
                 End With
             End While
             showDataOnFlds(fldList, False, True, False, False, True)
@@ -341,7 +341,7 @@ Namespace ESWeb10.ESWeb10
             Dim idx As Integer
             Dim cnt As Integer = ESTab.Fields.Count
             For idx = 0 To cnt - 1
-                If PubWeb.f_itemExists(CStr(ESTab.Fields.Item(idx).Id), fldsHasAuth, ",") Then
+                If pubfunc.f_itemExists(CStr(ESTab.Fields.Item(idx).Id), fldsHasAuth, ",") Then
                     Return True
                 End If
             Next
@@ -384,7 +384,7 @@ Namespace ESWeb10.ESWeb10
                 End If
             Next
             For Each key In tabHash.Keys
-                PubWeb.f_appItemToList(CStr(key + ":" + tabHash(key)), autoFlds, ";", True)
+                pubfunc.f_appItemToList(CStr(key + ":" + tabHash(key)), autoFlds, ";", True)
             Next
             esm = New cESM
             esm.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
@@ -429,7 +429,7 @@ Namespace ESWeb10.ESWeb10
                 End If
             Next
             For Each key In tabHash.Keys
-                PubWeb.f_appItemToList(CStr(key + ":" + tabHash(key)), encFlds, ";", True)
+                pubfunc.f_appItemToList(CStr(key + ":" + tabHash(key)), encFlds, ";", True)
             Next
             ' This is copied before GetFldSize rewrites encFlds with sizes, because the display
             ' needs plain field names.
@@ -469,7 +469,7 @@ Namespace ESWeb10.ESWeb10
                 fldList = ""
                 For fi = 0 To ubFld
                     item = fldArr(fi) & "|" & CStr(width) & "\" & CStr(height)
-                    PubWeb.f_appItemToList(item, fldList, ",", True)
+                    pubfunc.f_appItemToList(item, fldList, ",", True)
                 Next
                 ' Table names must be unique, or Add throws. Lists built through a Hashtable
                 ' already are.
@@ -509,7 +509,6 @@ Namespace ESWeb10.ESWeb10
             info.Source = PubWeb.push(errSource, info.Source)
         End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function CreateRcFile(ByVal rootPath As String, ByVal saveCase As Boolean, ByRef err As String, ByVal ruleIds As String) As String
             Dim ruleName As String = Nothing
             Dim casePic As ESCasePic
@@ -577,7 +576,6 @@ Namespace ESWeb10.ESWeb10
             End If
             Return caseName
         End Function
-#End If
 
     End Class
 

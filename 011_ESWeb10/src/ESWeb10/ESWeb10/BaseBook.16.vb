@@ -72,14 +72,12 @@ Partial Public Class BaseBook
     ''' </summary>
     ''' <param name="rootPath"></param>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub DeleteRcFile(ByVal rootPath As String)
         ' Recursive delete of the whole folder; a missing folder is skipped.
         If System.IO.Directory.Exists(rootPath) Then
             System.IO.Directory.Delete(rootPath, True)
         End If
     End Sub
-#End If
 
     Public Structure ErrInfo
         Public Number As Integer

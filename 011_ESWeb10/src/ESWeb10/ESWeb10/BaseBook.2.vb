@@ -274,7 +274,6 @@ Partial Public Class BaseBook
 
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub showDataOnOpenCase_(Optional CallOnOpenCase As Boolean = False, Optional callForShowAutoId As Boolean = False, Optional callForEncode As Boolean = False, Optional callForDecode As Boolean = False)   '09.06.01 added
         Dim tables As Integer = 0
         Dim infoVal As String
@@ -319,7 +318,6 @@ Partial Public Class BaseBook
             Me.EncodeOnFldChged(infoKeys, infoDates, False, Nothing)
         End If
     End Sub
-#End If
 
     ''' <summary>
     ''' Reads the case's rows of table t. When getRn is set on a cross table, minCn and maxCn also

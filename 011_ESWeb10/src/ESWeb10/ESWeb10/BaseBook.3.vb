@@ -143,7 +143,7 @@ Partial Public Class BaseBook
             If hasBind Then
                ' valChgedFlds collects the "F"-prefixed id of each field whose value the binding
                ' changed.
-               PubWeb.f_appItemToList("F" & ddRs.Fields("rtfId"), valChgedFlds, ",", True)
+               pubfunc.f_appItemToList("F" & ddRs.Fields("rtfId"), valChgedFlds, ",", True)
             End If
             ddRs.MoveNext()
          Loop

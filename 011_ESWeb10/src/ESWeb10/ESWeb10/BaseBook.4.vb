@@ -523,7 +523,6 @@ nextC1:
 #End Region
 #Region "签名"
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function SetSignContent(ByVal fId As Integer, ByVal rttId As Integer, ByVal SignId As Integer) As Boolean
             Dim oCESM As New cESM
 
@@ -549,12 +548,10 @@ nextC1:
             m_oSignRcs.Add("F" & oSign.RtfId.ToString, oSign, 0)
             Return True
         End Function
-#End If
 
         ''' <summary>
         ''' If no field matches, rttId is left unchanged.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub GetRttId(ByVal rtfId As Integer, ByRef rttId As Integer)
             For Each ot As ESRtTable In Me.m_oESTabs
                 For Each oFld As ESRtField In ot.Fields
@@ -565,12 +562,10 @@ nextC1:
                 Next
             Next
         End Sub
-#End If
 
         ''' <summary>
         ''' With no records, or no changed records, nothing is saved and the result is True.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function SaveSign() As Boolean
             Dim bOK As Boolean
             Dim oCESM As cESM
@@ -608,7 +603,6 @@ nextC1:
             End If
             Return True
         End Function
-#End If
 #End Region
 #Region "处理图片及超链接"
         '2012-11-20 从ProcOneCell过来

@@ -239,7 +239,6 @@ Partial Public Class BaseBook
 
 
     ''插入行列的计算并不完善，目前只支持单行输入表
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub expandForm( _
             ByVal insertFlag As String, _
             ByVal insertRowNum As Integer, _
@@ -341,7 +340,6 @@ Partial Public Class BaseBook
             calFormulasOnExpened(True, insertFlag, CInt(IIf(CopyFromRc < orgR2, CopyFromRc + 1, CopyFromRc)), CInt(IIf(CopyFromRc < orgR2, insertRowNum, insertRowNum + 1)), sh + 1)  '扩展表时CopyFromRc，已在expendArr_处理过         doExpend CopyFromRc _R = CopyFromRc + 1
         End If
     End Sub
-#End If
 
     ''' <summary>
     ''' 设置或取消单元格的合并，此方法应在前台有效单元格设置时，对多个同时处理，以通用xlRng处理，直接到后台来。

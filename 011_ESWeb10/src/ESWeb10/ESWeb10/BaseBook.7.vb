@@ -126,7 +126,7 @@ Partial Public Class BaseBook
                             If iss.Name = "rc" Then
                                 ' The rc index is added to attIInRc, which the caller receives by
                                 ' reference.
-                                PubWeb.f_appItemToList(iss.GetAttribute("i"), attIInRc, ",", True)
+                                pubfunc.f_appItemToList(iss.GetAttribute("i"), attIInRc, ",", True)
                                 nls = iss.ChildNodes
                             ElseIf iss.Name = "rng" Then
                                 nls = iss.ParentNode.SelectNodes("fc/fm/pc")
@@ -315,7 +315,7 @@ Partial Public Class BaseBook
             '上半部分合并单元格处理
             For cc = iss To ies
                 '处理已包含的单元格
-                If PubWeb.f_itemExists(cc, attIInRc, ",") Then Continue For
+                If pubfunc.f_itemExists(cc, attIInRc, ",") Then Continue For
                 hts = CType(arrRc(cc), Hashtable)
                 ' Only cells that start a merge (rowSpan) or point to one (mr, the row offset to
                 ' its master) matter here.
@@ -381,7 +381,7 @@ Partial Public Class BaseBook
                 '设置未设置的单元格信息
                 For cc = iss To ies
                     '处理已包含的单元格
-                    If PubWeb.f_itemExists(cc, attIR, ",") Then Continue For
+                    If pubfunc.f_itemExists(cc, attIR, ",") Then Continue For
                     hts = CType(arrRc(cc), Hashtable)
                     ' Only cells pointing through mr to a master in the deleted block are left for
                     ' this pass.

@@ -34,7 +34,7 @@ Partial Public Class BaseBook
         strRexp = ""
         If baseRC - 1 >= 0 AndAlso intMinMCR1 > 0 Then           '处理行、列前的单元格的被影响的行或列的合并单元格
             For r = intMinMCR1 To intMaxMCR2
-                If PubWeb.f_itemExists(r, strR, ",") = True Then
+                If pubfunc.f_itemExists(r, strR, ",") = True Then
                     Continue For
                 End If
                 arrR = arrV.Item(r)
@@ -92,7 +92,7 @@ Partial Public Class BaseBook
             For r = intMinMCR1 To intMaxMCR2
                 ' Rows already re-offset by the first pass keep their start before the run and
                 ' need no new start.
-                If PubWeb.f_itemExists(r, strRexp, ",") = True Then
+                If pubfunc.f_itemExists(r, strRexp, ",") = True Then
                     Continue For
                 End If
 

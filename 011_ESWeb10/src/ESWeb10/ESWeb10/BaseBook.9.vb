@@ -14,7 +14,6 @@ Namespace ESWeb10.ESWeb10
         ''' printing. Empty required fields set hasError and errSheetNo, and add Hashtables with t,
         ''' r, c, err and an optional pp to errSpec.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function makeRcXml(Optional ByVal moTpRootOld As XmlElement = Nothing,
                                   Optional ByVal topTagIsRc As Boolean = True,
                                   Optional ByVal needChkNull As Boolean = False,
@@ -575,7 +574,6 @@ Namespace ESWeb10.ESWeb10
                 makeRcXml = rcEle.OuterXml
             End If
         End Function
-#End If
 
     End Class
 

@@ -99,7 +99,6 @@ Partial Public Class BaseBook
 #End If
     Private m_oFillProp As CESType_FillProp
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByRef conn As connInfo, ByRef bookData As BookData, Optional ByVal pCacheCellsChanged As Boolean = False, Optional ByVal pushResult As IPushResult = Nothing, Optional noFormatConditions As Boolean = False)
         Me.thisConn = conn
         Me.m_oDba = DBHelper.CreateDba2Local(Me.thisConn.localDBKey, "")
@@ -116,9 +115,7 @@ Partial Public Class BaseBook
         GetESRules_()
 
     End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByVal tpRoot As XmlElement, ByRef book As BookProp, ByRef conn As connInfo, _
     Optional ByVal printProp As String = "", Optional ByVal inputsRoot As XmlElement = Nothing,
     Optional ByVal needExpand As Boolean = False, Optional ByVal ChangedFlds As String = "", Optional noFormatConditions As Boolean = False)
@@ -159,54 +156,40 @@ Partial Public Class BaseBook
         End If
 
     End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property RuleInsDetails() As cRuleInsDetails
         Get
             Return m_oRuleInsDetails
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errNumber() As Integer
         Get
             errNumber = Me.m_err.Number
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property ErrDescription() As String
         Get
             ErrDescription = Me.m_err.Description
         End Get
     End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property BookProp() As BookProp
         Get
             BookProp = Me.thisBook
         End Get
     End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property NeedCalFormulas() As Boolean
         Get
             Return mhFormulaCells.Count > 0
         End Get
     End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property ArrV() As ArrayList
         Get
             Return moArrV
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property SheetInfo() As ArrayList
         Get
             Return moSheetInfo
@@ -215,9 +198,7 @@ Partial Public Class BaseBook
             moSheetInfo = Value
         End Set
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property Tables() As xlTables
         Get
             If m_oTabs Is Nothing Then
@@ -226,9 +207,7 @@ Partial Public Class BaseBook
             Tables = m_oTabs
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property EsTables() As ESRtTables
         Get
             If m_oESTabs Is Nothing Then
@@ -237,9 +216,7 @@ Partial Public Class BaseBook
             EsTables = m_oESTabs
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property CacheCellsChanged() As Boolean
         Get
             Return Not mhResult Is Nothing
@@ -254,18 +231,14 @@ Partial Public Class BaseBook
             End If
         End Set
     End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property ArrVResult() As ArrayList
         Get
             ' Valid only while CacheCellsChanged is True; otherwise mhResult is Nothing.
             Return New ArrayList(mhResult.Values)
         End Get
     End Property
-#End If
 
     Private m_bExpended As Boolean = False
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property Expended() As Boolean
         Get
             Return m_bExpended
@@ -274,7 +247,6 @@ Partial Public Class BaseBook
             m_bExpended = value
         End Set
     End Property
-#End If
 
     ''' <summary>
     ''' A supplied push result always wins. Without one, an EsWebPushResult is created only when
@@ -293,7 +265,6 @@ Partial Public Class BaseBook
     End Sub
 
     '获取位于指定位置上的字段。
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFldWithPosition(ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer) As xlField
         Dim oFld As xlField = Nothing
         ' Finds the first field in "ts" whose r1..r2 and c1..c2 range on sheet sh contains the
@@ -314,7 +285,6 @@ Partial Public Class BaseBook
         Return oFld
 
     End Function
-#End If
 
     '获取指定Sheet、行和列的Value值。
     Friend Function GetCellVal(ByVal sh As Integer, ByVal r1 As Long, ByVal c1 As Long, Optional ByRef txt As String = "") As Object
@@ -368,14 +338,12 @@ Partial Public Class BaseBook
     End Function
 
 #Region "加载xml文件"
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub loadXml(ByVal sTp As String)
         Dim oXmlDoc As New XmlDocument
         oXmlDoc.LoadXml(sTp)
         Me.moTpRoot = oXmlDoc.DocumentElement
         Me.loadRoot(Me.moTpRoot)
     End Sub
-#End If
 
     ''' <summary>
     ''' The order matters: MakeSheetInfo needs bk, cs and fs; the calculator needs the sheet info;
@@ -418,7 +386,6 @@ Partial Public Class BaseBook
 #End Region
 
 #Region "序列化成Session"
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub toSession(ByRef thisBookData As BookData)
         thisBookData.TpXml = PubWeb.Encrypt(moTpRoot.OuterXml, PubWeb.esSec_op.Tpxml) '可能要保存moTp和moIfRoot
         ' Empty lock areas and print settings are not written, so an earlier value already in
@@ -444,7 +411,6 @@ Partial Public Class BaseBook
         thisBookData.FldsHasAuth = m_sFldsHasAuth
 
     End Sub
-#End If
 
     Private Sub fmSession(ByRef thisBookData As BookData)
         Dim sTp As String
@@ -492,19 +458,16 @@ Partial Public Class BaseBook
 #End If
 
 #Region "序列化成moArrV"
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function MakeArrv(Optional ByVal ChangedFlds As String = "") As ArrayList
         ' Clear resets the value array before Update rebuilds it, limited by ChangedFlds.
         Me.Clear()
         Me.Update(ChangedFlds)
         Return moArrV
     End Function
-#End If
 #End Region
 
     Private m_bNoFormatConditions As Boolean = False
     '在整个表格workbook的数值加载完毕后,页面未render前调用，主要是为了动态计算formatCondition的值,和锁定单个单元格
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub MakeArrv_PreRender()
         ' Nothing here runs for hidden books. Formula locking and autopostback cells apply only
         ' when the book is editable.
@@ -521,7 +484,6 @@ Partial Public Class BaseBook
         End If
 
     End Sub
-#End If
 
 #Region "工作薄sheet个数和在tp中的次序修订2010.1.4"
     ''' <summary>

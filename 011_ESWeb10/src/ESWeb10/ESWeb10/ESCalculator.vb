@@ -34,7 +34,6 @@ Namespace ESWeb10.ESWeb10
         ''' Each root is Nothing when its path is absent from the template; the methods that use it
         ''' assume it is present.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByRef tpRoot As XmlElement, ByRef arrV As ArrayList, ByRef oESFormat As ESFormat, ByRef oIfESFormat As ESFormat, sheetInfo As ArrayList, ByVal pushResult As IPushResult)
             moArrV = arrV
             moFormat = oESFormat
@@ -52,10 +51,8 @@ Namespace ESWeb10.ESWeb10
             ' arrResult is supplied.
             If pushResult IsNot Nothing Then Me.m_oPushResult = pushResult
         End Sub
-#End If
 
         '公式计算
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub doCalculate(ByVal hCells As Dictionary(Of String, Integer), ByRef arrResult As Hashtable)
             If hCells.Count = 0 Then
                 Return
@@ -97,12 +94,10 @@ Namespace ESWeb10.ESWeb10
                 If vChanged AndAlso arrResult IsNot Nothing AndAlso Not Me.m_oSheetInfo(lngSh - 1).Item("isHide") Then Me.m_oPushResult.PushV(arrResult, lngSh - 1, lngR, lngC, sRC, txt, lngDeep)
             End While
         End Sub
-#End If
 
         'Param: fcsAllNode:FormatConditions节点
         '       hResult:收集结果的哈希表
         '       sh,r,c:本单元格坐标
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getFmtConditionByParam(ByVal fcsAllNode As XmlElement, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByRef hResult As Hashtable)
             Dim oFcsRoot As XmlElement = fcsAllNode
             Dim oFcNode, oRngNode, oFcsNode As XmlElement
@@ -151,9 +146,7 @@ Namespace ESWeb10.ESWeb10
                 End If
             Next
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getNeedCalCellsByFlds(ByVal fldIds As String, ByRef hFormulaCells As Dictionary(Of String, Integer))
             Dim lngR, lngC As Integer
             Dim lngShAim, lngR1Aim, lngC1Aim, lngR2Aim, lngC2Aim As Integer
@@ -176,9 +169,7 @@ Namespace ESWeb10.ESWeb10
                 Next
             Next
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getNeedCalCellsByArrParam(ByRef arrParam As ArrayList, ByRef hFormulaCells As Dictionary(Of String, Integer))
             Dim lngSh, lngR, lngC As Integer
             Dim htPara As Hashtable
@@ -190,13 +181,11 @@ Namespace ESWeb10.ESWeb10
                 getNeedCalCellsByParam(lngSh, lngR, lngC, hFormulaCells)
             Next
         End Sub
-#End If
 
         ''' <summary>
         ''' Collects, transitively, every formula cell that depends on (sh, r, c), with sh 1-based.
         ''' Requires moFsRoot to exist; when it has no children nothing is added.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getNeedCalCellsByParam(ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByRef hFormulaCells As Dictionary(Of String, Integer))
             If Me.moFsRoot.ChildNodes.Count = 0 Then
                 Exit Sub
@@ -252,13 +241,11 @@ Namespace ESWeb10.ESWeb10
                 End If
             Next
         End Sub
-#End If
 
         ''' <summary>
         ''' Tests result cells (rc), not parameter ranges; true if any formula's result range covers
         ''' the cell.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function cellHasFormula(ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer) As Boolean
             If moFsRoot.ChildNodes.Count = 0 Then
                 Return False
@@ -275,11 +262,9 @@ Namespace ESWeb10.ESWeb10
                 Return False
             End If
         End Function
-#End If
 
 
         '获取公式的结果范围
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getResultRng(ByVal pcNode As XmlElement, ByVal rcNode As XmlElement, ByVal r As Integer, ByVal c As Integer, ByRef r1 As Integer, ByRef c1 As Integer, ByRef r2 As Integer, ByRef c2 As Integer)
             ' Narrows the result cells of a filled formula (rc) to the copies whose shifted
             ' parameter range (pc) actually covers cell (r, c), so only those copies are queued
@@ -368,10 +353,8 @@ Namespace ESWeb10.ESWeb10
             If r2 < r1 Then r2 = r1
             If c2 < c1 Then c2 = c1
         End Sub
-#End If
 
         '获取公式参数的范围(r1, c1, r2, c2)
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getParamsRng(ByVal rcNode As XmlElement, ByVal pcNode As XmlElement, ByVal r As Integer, ByVal c As Integer, ByRef r1 As Integer, ByRef c1 As Integer, ByRef r2 As Integer, ByRef c2 As Integer, Optional ByRef formulaIsMergedR As Boolean = False, Optional ByRef formulaIsMergedC As Boolean = False)
             '行范围
             Dim customPas As Boolean = False
@@ -415,14 +398,12 @@ Namespace ESWeb10.ESWeb10
             If r2 < r1 Then r2 = r1
             If c2 < c1 Then c2 = c1
         End Sub
-#End If
 
         ''' <summary>
         ''' Depth of one copy of a filled formula: deep + offset * step, applied once per axis the
         ''' rc spans. Example: deep=5, step=2, r1=10, r=13 gives 5 + 3*2 = 11. Without step all
         ''' copies share deep.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function getFormulaDeep(ByVal r As Integer, ByVal c As Integer, ByVal rcNode As XmlElement) As Integer
             Dim lngDeep As Integer
             lngDeep = IIf(rcNode.HasAttribute("deep"), rcNode.GetAttribute("deep"), 0)
@@ -445,7 +426,6 @@ Namespace ESWeb10.ESWeb10
             End If
             Return lngDeep
         End Function
-#End If
 
         Private Sub Calculate(ByVal Sheet As String, ByVal r As Integer, ByVal c As Integer, ByRef v As String, ByRef txt As String, Optional ByVal rm As System.Resources.ResourceManager = Nothing, Optional ByRef fId As Integer = 0, Optional ByRef vChanged As Boolean = True)
             Dim arrR As ArrayList
@@ -658,7 +638,6 @@ Namespace ESWeb10.ESWeb10
         End Sub
 
         'param: tsNode:ts节点
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function isString(ByVal index As Integer, ByVal r As Integer, ByVal c As Integer, ByVal tsNode As XmlElement) As Integer
             ' Returns the bt of the type node covering the cell, or 0 when there is none. Here @sh
             ' is compared as a number.
@@ -673,7 +652,6 @@ Namespace ESWeb10.ESWeb10
                 Return 0
             End If
         End Function
-#End If
 
         '条件格式
         Public Sub appFmtCondition(ByVal hCellAppFmtCondition As Hashtable, Optional ByRef arrResult As Hashtable = Nothing)
@@ -1133,7 +1111,6 @@ noishere:
 
         End Function
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getDataValidationByParam(ByVal dvsAllNode As XmlElement, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByRef hResult As Hashtable)
             Dim oDvsRoot As XmlElement = dvsAllNode
             ' Keys the cell to the first dv rc whose result range covers it, using the sheet
@@ -1148,11 +1125,9 @@ noishere:
                 End If
             Next
         End Sub
-#End If
 
         '数据有效性
         'Param：dvsAllNode:dvsAll节点
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub appDataValidation(ByRef arrResult As Hashtable, Optional ByVal dvsAllNode As XmlElement = Nothing)
             If dvsAllNode Is Nothing Then
                 dvsAllNode = moDvsAllRoot
@@ -1176,12 +1151,10 @@ noishere:
                 End If
             Next
         End Sub
-#End If
 
 
         'param: thisR,thisC为数据有效性的单元格
         'calDataValidation 数据有效性计算
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub calDataValidation(ByVal dvsAllNode As XmlElement, ByRef arrResult As Hashtable, ByVal sh As Integer, ByVal thisR As Integer, ByVal thisC As Integer)
             Dim oDataValidationAttr As XlDVAlertStyle
             Dim iImeMode As XlIMEMode
@@ -1386,7 +1359,6 @@ Implement_Style:
                 Next
             Next
         End Sub
-#End If
 
         ''' <summary>
         ''' Returns the dvs to validate (sh, r, c) against. If the covering dvs lacks formulas, the

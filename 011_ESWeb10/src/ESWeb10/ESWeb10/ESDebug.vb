@@ -6,16 +6,13 @@ Partial Public Class ESDebug
   Public msMsg As String
   Public m_sb As StringBuilder = New StringBuilder
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Sub Clear()
     m_sb = New StringBuilder()
   End Sub
-#End If
 
   ''' <summary>
   ''' The text comes first, then a begin stamp, or an end stamp when isEnd is True.
   ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Sub Append(s As String, Optional isEnd As Boolean = False, Optional NewLine As Boolean = True)
     m_sb.Append(s)
     ' The millisecond is zero-padded to three digits, so 7 ms shows as :007 after the
@@ -30,13 +27,10 @@ Partial Public Class ESDebug
       m_sb.Append(vbCrLf)
     End If
   End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
   Public Function Message() As String
     Return m_sb.ToString()
   End Function
-#End If
 
 End Class
 End Namespace

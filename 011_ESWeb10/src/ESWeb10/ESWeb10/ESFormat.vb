@@ -17,7 +17,6 @@ Partial Public Class ESFormat
     ''' <summary>
     ''' 构造式，缓存所有样式的格式串
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByVal stsRoot As System.Xml.XmlElement)
         m_hFormat.Clear()
         If stsRoot Is Nothing = False Then
@@ -47,7 +46,6 @@ Partial Public Class ESFormat
             Next
         End If
     End Sub
-#End If
 
     ''' <summary>
     ''' 按格式规则计算
@@ -56,6 +54,7 @@ Partial Public Class ESFormat
     ''' <param name="sV">原始值</param>
     ''' <param name="sTxt">格式化后的值</param>
     ''' <returns>True:成功，False：没有匹配的列</returns>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function getValByStyle(ByVal sFldId As String, ByRef sV As String, ByRef sTxt As String) As Boolean
         Dim bFormat As Boolean = False
         Dim [oN] As XmlElement = Nothing
@@ -83,6 +82,7 @@ Partial Public Class ESFormat
 
         Return bFormat
     End Function
+#End If
 
     ''' <summary>
     ''' 获取单元格 Local 格式
@@ -122,7 +122,6 @@ Partial Public Class ESFormat
     ''' <param name="c">绝对列，自0起</param>
     ''' <param name="sV">原始值</param>
     ''' <param name="sTxt">格式化字符串</param>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub getValByStyle(ByVal tpRoot As XmlElement, ByVal sh As Integer, ByVal r As Long, ByVal c As Long, ByRef sV As String, ByRef sTxt As String)
         Dim [oN] As XmlElement
         Dim sId As String = ""
@@ -135,7 +134,6 @@ Partial Public Class ESFormat
 
         Me.getValByStyle(sId, sV, sTxt)
     End Sub
-#End If
 
     ''' <summary>
     ''' Rounds to d decimals, adds group separators when c is 1, and prefixes m. Example: 1234.567

@@ -84,7 +84,6 @@ Namespace ESWeb10.ESWeb10
         Public Parent As Object
         Public EditStyle As editStyle
         Private m_rng0 As New xlRng
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Property rng0() As xlRng
             Get
                 rng0 = m_rng0
@@ -93,9 +92,7 @@ Namespace ESWeb10.ESWeb10
                 m_rng0 = value
             End Set
         End Property
-#End If
         Private m_rng As New xlRng
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Property rng() As xlRng
             Get
                 rng = m_rng
@@ -104,7 +101,6 @@ Namespace ESWeb10.ESWeb10
                 m_rng = value
             End Set
         End Property
-#End If
         Public m_oFldStdList As ESRtFldStds
         Public opCondSpec As String
         Public m_oFldIdBinds As ESRtFldStdBindList
@@ -137,7 +133,6 @@ Namespace ESWeb10.ESWeb10
         Public iStep As Integer
         Public SheetId As Integer
         Public IsCross As Boolean
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Property tabId() As Integer
             Get
                 tabId = m_lTabId
@@ -149,8 +144,6 @@ Namespace ESWeb10.ESWeb10
                 m_sLocalName = "T" & value
             End Set
         End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Property LocalName() As String
             Get
                 LocalName = m_sLocalName
@@ -159,20 +152,16 @@ Namespace ESWeb10.ESWeb10
                 m_sLocalName = value
             End Set
         End Property
-#End If
         Private m_cFlds As New Collection
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property fieldNum() As Integer
             Get
                 fieldNum = m_cFlds.Count
             End Get
         End Property
-#End If
         ''' <summary>
         ''' A numeric argument is taken as a 1-based position; an unknown name returns Nothing
         ''' instead of raising.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Default ReadOnly Property fld(ByVal indexBaseOneOrName) As xlField
             Get
                 If IsNumeric(indexBaseOneOrName) OrElse m_cFlds.Contains(indexBaseOneOrName) Then
@@ -182,7 +171,6 @@ Namespace ESWeb10.ESWeb10
                 End If
             End Get
         End Property
-#End If
         ''' <summary>
         ''' The field is keyed by its LocalName at the time it is added; a later rename does not
         ''' re-key it, and a duplicate name makes Add raise.
@@ -194,7 +182,6 @@ Namespace ESWeb10.ESWeb10
         ''' Stored as 1 for True and 0 for False.
         ''' </summary>
         Dim m_iExtendable As Integer
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Property ExtDownward() As Boolean
             Get
                 ExtDownward = (m_iExtendable = 1)
@@ -203,9 +190,7 @@ Namespace ESWeb10.ESWeb10
                 m_iExtendable = IIf(value, 1, 0)
             End Set
         End Property
-#End If
         Dim m_iExtendable1 As Integer
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Property ExtRightward() As Boolean
             Get
                 ExtRightward = (m_iExtendable1 = 1)
@@ -214,7 +199,6 @@ Namespace ESWeb10.ESWeb10
                 m_iExtendable1 = IIf(value, 1, 0)
             End Set
         End Property
-#End If
         Public fldsList As String
         Public MaxRn As Integer
         Public required As Boolean
@@ -224,21 +208,16 @@ Namespace ESWeb10.ESWeb10
     End Class
     Partial Public Class xlTables
         Private m_set As New Collection
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function Count() As Integer
             Count = m_set.Count
         End Function
-#End If
         ''' <summary>
         ''' A missing index is ignored silently.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Remove(ByVal index)
             On Error Resume Next
             m_set.Remove(index)
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function exists(ByVal index) As Boolean
             On Error Resume Next
             Dim v
@@ -247,21 +226,17 @@ Namespace ESWeb10.ESWeb10
             If v Is Nothing Then exists = False : Exit Function
             exists = True
         End Function
-#End If
         ''' <summary>
         ''' Returns Nothing for a missing index.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function item(ByVal index) As xlTable
             On Error Resume Next
             item = m_set(index)
         End Function
-#End If
         ''' <summary>
         ''' Tables are keyed by LocalName, and any error here is swallowed, so a second table with
         ''' the same key is not added and the first one stays.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Add(ByVal itm As xlTable)
             On Error GoTo L0
             m_set.Add(itm, itm.LocalName)
@@ -269,8 +244,6 @@ Namespace ESWeb10.ESWeb10
 L0:
             If Err.Number = 457 Then On Error Resume Next  '当相同key值的元素出现时，在集合中不出错误
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub clear()
             On Error GoTo L0
             Dim i As Integer
@@ -282,15 +255,11 @@ L0:
             Exit Sub
 L0:
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function GetFld(ByVal rtfId As Integer) As xlField
             ' Field keys are "F" plus the field id, so id 12 is looked up as "F12".
             Dim rtfName As String = xlField.MakeLocalName(rtfId)
             Return GetFld(rtfName)
         End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function ExistsFld(ByVal rtfId As Integer, Optional ByRef rttId As Integer = 0) As Boolean
             ' An id of 0 returns False without resetting rttId, so the caller's value is kept.
             If rtfId = 0 Then Return False
@@ -300,8 +269,6 @@ L0:
             If fld IsNot Nothing Then rttId = TryCast(fld.Parent, xlTable).tabId
             Return (fld IsNot Nothing)
         End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function GetFld(ByVal localName As String) As xlField
             ' Numeric text is treated as an id, so "12" also finds "F12".
             If IsNumeric(localName) Then Return GetFld(CInt(localName))
@@ -317,13 +284,11 @@ L0:
                 End If
             Next
         End Function
-#End If
         ''' <summary>
         ''' Flag "r" checks only row-list tables against a row, "c" only column-list tables against
         ''' a column, and any other flag gives an empty string. The result lists, comma-separated,
         ''' the LocalName of each merged field whose range covers ROrC, bounds inclusive.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Function GetIsMergeFldsOnRC(flag As String, ROrC As Integer) As String
             GetIsMergeFldsOnRC = ""
             Dim isFldMerge As Boolean = False
@@ -339,14 +304,13 @@ L0:
                                 isFldMerge = If(fld.rng.c1 <= ROrC And fld.rng.c2 >= ROrC, True, False)
                             End If
                             If isFldMerge Then
-                                PubWeb.f_appItemToList(fld.LocalName, GetIsMergeFldsOnRC, ",", True)
+                                pubfunc.f_appItemToList(fld.LocalName, GetIsMergeFldsOnRC, ",", True)
                             End If
                         End If
                     Next
                 End If
             Next
         End Function
-#End If
     End Class
     Partial Public Class EsPubFunc
 
@@ -355,7 +319,6 @@ L0:
         ''' negative input gives an empty string. Time parts are not zero-padded, so a fraction of
         ''' 0.75 gives "18:0:0".
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function F_NumToDate(ByVal x As Object,
                                            Optional ByVal fmt As Integer = 0,
                                            Optional ByVal timeFmt As CESEnum_TimeFmt = 0) As String
@@ -406,14 +369,12 @@ L0:
             If timeFmt = CESEnum_TimeFmt.onlyTime Then lDate = "1899-12-30"
             F_NumToDate = lDate & " " & sReturn
         End Function
-#End If
 
         ''' <summary>
         ''' Trims the text, strips one pair of enclosing double quotes and prefixes "0" to numbers
         ''' starting with ".", so ".5" in quotes gives "0.5". With useBy "cal", doubled quotes in
         ''' non-numeric text become single, so a""b gives a"b. Blank input gives "".
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Overloads Shared Function clearDblMarks(ByVal result As String, Optional ByVal useBy As String = "") As String
             result = Trim(result)
             If Len(result) = 0 Then clearDblMarks = "" : Exit Function
@@ -429,20 +390,17 @@ L0:
             End If
             clearDblMarks = result
         End Function
-#End If
 
         ''' <summary>
         ''' Wraps the trimmed text in % wildcards only when neither end already has one: "abc" gives
         ''' "%abc%", "abc%" stays as it is, and blank text gives "".
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetFilter(txtSearchText As String) As String
             GetFilter = Trim(txtSearchText)
             If GetFilter.Length > 0 AndAlso Not GetFilter.StartsWith("%") And Not GetFilter.EndsWith("%") Then
                 GetFilter = "%" & GetFilter & "%"
             End If
         End Function
-#End If
 
     End Class
 

@@ -9,11 +9,9 @@ Partial Public Module ESVbPub2
     ''' Forwards the connection's ESCore3 state. Each entry is written as an Operation log under
     ''' EsGv through a new repository.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub AddLog(ByRef thisConn As connInfo, ByVal funcName As String, ByVal desc As String)
         AddLog(thisConn.m_stateForEsCore3, funcName, desc)
     End Sub
-#End If
     Private Sub AddLog(ByRef connStateForEsCore3 As CESTypeConnState, ByVal funcName As String, ByVal desc As String)
         Dim log As New ESLogItem(funcName, desc, CESEnum_AppNo.EsGv, CESEnum_LogType.Operation, "")
         Dim logOP As New ESLogRepo

@@ -48,7 +48,6 @@ Namespace ESWeb10.ESWeb10
         Private msFillFlds As String = ""
         Private msRtfId As Integer
         Private msParas As String = ""
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal conn As connInfo, ByVal hasKK As Boolean, ByVal paraThisBook As BookProp)
             thisConn = conn
 
@@ -57,21 +56,15 @@ Namespace ESWeb10.ESWeb10
             m_oListRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
             m_oTreeRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SetTpXml(ByVal tpXml As Byte())
             Dim stps As String
             stps = Decrypt(tpXml, esSec_op.Tpxml)
             moTpXml.LoadXml(stps)
             moTpRoot = moTpXml.DocumentElement
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
             moTpRoot = xml
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub InitForCase(ByVal arrV As ArrayList, ByVal r As Integer, ByVal c As Integer, ByVal filter As String)
             ' This does nothing without KK. An empty filter keeps the previous parameters.
             If Not m_bHasKK Then Return
@@ -83,8 +76,6 @@ Namespace ESWeb10.ESWeb10
                 msParas = filter
             End If
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub InitFldWithId(ByVal tabs As ESRtTables, ByVal tId As Integer, ByVal fId As Integer, ByVal pos As Integer, ByVal xlTabs As xlTables)
             Dim xlT As xlTable
             Dim xlF As xlField
@@ -104,7 +95,6 @@ Namespace ESWeb10.ESWeb10
                 m_iC = m_iC + pos
             End If
         End Sub
-#End If
 
         ''' <summary>
         ''' The list is loaded once. Later calls with another name reuse the cached list.
@@ -598,7 +588,6 @@ Namespace ESWeb10.ESWeb10
             Return filter
         End Function
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function GetHiddenFlds() As String
             Dim i As Integer
             Dim ret As String = ""
@@ -625,7 +614,6 @@ Namespace ESWeb10.ESWeb10
             End Try
             Return ret
         End Function
-#End If
 
         Private Sub MakeTreeFilter(ByVal treeName As String)
             Dim tFN() As String

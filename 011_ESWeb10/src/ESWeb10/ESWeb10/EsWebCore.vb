@@ -16,7 +16,6 @@ Namespace ESWeb10.ESWeb10
     ''' </summary>
     Partial Public Class EsWebCore
         Public Const cstRegKey As String = "SOFTWARE\Cynoren\ES2016"
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetReg(ByVal name As String) As String
             Dim strValue As String = ""
             Try
@@ -33,7 +32,6 @@ Namespace ESWeb10.ESWeb10
             End Try
             GetReg = strValue
         End Function
-#End If
 
         ''' <summary>
         ''' 登陆(目前只用于获得超级权限用，应该注明一下！！)
@@ -112,7 +110,6 @@ Namespace ESWeb10.ESWeb10
             Return True
         End Function
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub AfterLogin(ByRef thisConn As connInfo, ByVal addLog As Boolean, ByVal session As HttpSessionState, _
         Optional ByVal path As String = "", Optional ByVal getLoginOtherInfo As Boolean = True)
 
@@ -192,9 +189,7 @@ Namespace ESWeb10.ESWeb10
             ' without a complete login.
             session.Item("conn") = thisConn
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub logout(ByVal session As HttpSessionState)
             If session.Item("conn") Is Nothing Then Exit Sub
             Try
@@ -227,9 +222,7 @@ Namespace ESWeb10.ESWeb10
             ' connection regardless.
             session.Item("conn") = Nothing
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub checkInBook(ByRef thisConn As connInfo, ByRef thisBook As BookProp, Optional ByVal removeBookFromSession As Boolean = True)
             ' 取消check out
             Try
@@ -292,7 +285,6 @@ Namespace ESWeb10.ESWeb10
                 thisConn.localDba.CommitTrans()
             End Try
         End Sub
-#End If
 
         Private Shared Sub delLocalTabBykk( _
         ByVal tabNames As String, _
@@ -315,7 +307,6 @@ Namespace ESWeb10.ESWeb10
         End Sub
 
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub TerminateSession(ByRef thisConn As connInfo)
             If thisConn.m_stateForEsCore3.loginInfo.sesId Is Nothing Then Exit Sub
 
@@ -344,17 +335,13 @@ Namespace ESWeb10.ESWeb10
             ' Runs even when the cleanup above failed, since all errors are swallowed.
             GC.Collect()
         End Sub
-#End If
 
 
 #Region "从当前页保存book到session里"
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SaveBookToSession(ByRef page As Page, ByRef paraBaseBook As BaseBook)
             Dim pageSession As HttpSessionState = page.Session
             SaveBookToSession(pageSession, paraBaseBook)
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SaveBookToSession(ByRef session As HttpSessionState, ByRef moBaseBook As BaseBook)
             Dim hBookDatas As Hashtable = session.Item("bookDatas")
 
@@ -377,11 +364,9 @@ Namespace ESWeb10.ESWeb10
 
             End If
         End Sub
-#End If
 #End Region
 
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESRtField, _
         ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESRtFldStd
 
@@ -397,9 +382,7 @@ Namespace ESWeb10.ESWeb10
 
             Return fStd
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SetFldStdInfoOnDynamic(ByVal f As xlField, _
         ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType)
 
@@ -441,21 +424,17 @@ Namespace ESWeb10.ESWeb10
             End With
 
         End Sub
-#End If
 
 
         ''' <summary>
         ''' 离开页面时调用，删除session中的bookdata信息，并checkin
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub checkInAtLeave(ByVal page As Page, ByVal bookKey As String, _
         Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False _
         )
             checkInAtLeave(page.Session, bookKey, removeBookDataFromSession, isLastKK)
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub checkInAtLeave(ByVal session As HttpSessionState, ByVal bookKey As String, _
         Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False _
         )
@@ -481,15 +460,11 @@ Namespace ESWeb10.ESWeb10
             End If
 
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub DoRemoveBookDataFromSession(ByVal page As Page, _
         ByRef hBookDatas As Hashtable, ByVal bookKey As String)
             DoRemoveBookDataFromSession(page.Session, hBookDatas, bookKey)
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub DoRemoveBookDataFromSession(ByVal session As HttpSessionState, _
         ByRef hBookDatas As Hashtable, ByVal bookKey As String)
             hBookDatas.Remove(bookKey)
@@ -499,9 +474,7 @@ Namespace ESWeb10.ESWeb10
                 session.Item("bookDatas") = hBookDatas
             End If
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function DealWis(ByVal thisConn As connInfo, ByVal wiIds As String, ByVal data As String, ByVal rtId As String, ByVal rcIds As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
             Dim oWob As New cESM
             Try
@@ -539,9 +512,7 @@ Namespace ESWeb10.ESWeb10
 
             Return True
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function BackWis(ByVal thisConn As connInfo, ByVal wiIds As String, ByVal data As String, ByVal rtId As String, ByVal rcIds As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
             Dim oWob As New cESM
             Try
@@ -577,9 +548,7 @@ Namespace ESWeb10.ESWeb10
 
             Return True
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function BatchCheckout(ByVal thisConn As connInfo, ByRef rcIds As String, ByRef wiIds As String) As Boolean
 
             Dim oWob As New cESM
@@ -587,19 +556,15 @@ Namespace ESWeb10.ESWeb10
 
             Return oWob.CheckOut(rcIds, wiIds)
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function BatchCheckIn(ByVal thisConn As connInfo, ByVal rcIds As String, ByVal wiIds As String) As Boolean
             Dim oWob As New cESM
             oWob.Connect(thisConn.m_stateForEsCore3, "", "")
 
             Return oWob.CheckIn(rcIds, wiIds, False, True)
         End Function
-#End If
 
 #Region "获得下拉列表文本"
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetDropdown(ByVal thisConn As connInfo, ByVal stdId As Integer) As ArrayList
             Dim arrList As ArrayList = New ArrayList()
             Dim std As ESStdDropdown = New ESStdDropdown
@@ -617,13 +582,11 @@ Namespace ESWeb10.ESWeb10
             Loop
             Return arrList
         End Function
-#End If
 #End Region
 
         ''' <summary>
         ''' 删除案卷
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function DeleteCase(ByVal thisConn As connInfo, ByVal rcId As String, ByVal rtId As String, ByVal mRm As ResourceManager, ByRef sDesc As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
             mRm = Global.ESWeb10.Resources.res.ResourceManager
 
@@ -663,9 +626,7 @@ Namespace ESWeb10.ESWeb10
             End If
             Return True
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function Undo(ByVal thisConn As connInfo, ByVal wiId As String, ByRef errNum As Integer, ByRef errDesc As String, ByVal rcId As String) As Boolean
             Dim rm As resourcemanager = Global.ESWeb10.Resources.res.ResourceManager
 
@@ -705,6 +666,5 @@ Namespace ESWeb10.ESWeb10
             End If
             Return True
         End Function
-#End If
     End Class
 End Namespace

@@ -2,13 +2,10 @@ Imports System.Web
 Imports System.Drawing
 Namespace ESWeb10.ESWeb10
 Partial Public Class ExcelView
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function stdType2TdStyle(ByVal stdType As Integer) As editStyle
         Return stdType2TdStyleNew(stdType, Nothing)
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function stdType2TdStyleNew(ByVal stdType As Integer, ByVal f As ESRtField) As editStyle
         Dim ret As editStyle = editStyle.textbox
         ret = stdType
@@ -39,9 +36,7 @@ Partial Public Class ExcelView
         End Select
         Return ret
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function GetCellHeightHasRowspan(ByVal r1 As Integer, ByVal r2 As Integer, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Double)
         Dim ret As Integer = 0
         For c As Integer = r1 To r2
@@ -49,9 +44,7 @@ Partial Public Class ExcelView
         Next
         Return ret
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeImg(ByRef oCell As Hashtable, ByVal sheetNo As Integer, ByVal r As Long, ByVal c As Long, ByRef arrT As ArrayList,
                             ByVal mRm As System.Resources.ResourceManager,
                             ByVal rowsHidden As Dictionary(Of Integer, Integer),
@@ -240,9 +233,7 @@ Partial Public Class ExcelView
 
         Return picElement
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function GetRowHeight(ByVal r As Integer, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Double) As Double
         If rowsHidden.ContainsKey(r) Then
             Return 0 '隐藏行返回0
@@ -253,9 +244,7 @@ Partial Public Class ExcelView
             Return stdHeight
         End If
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeHref(ByRef oCell As Hashtable, ByVal page As Web.UI.Page) As String
         If PubWeb.getProp(oCell, "v", "") = "" Then Return ""
         If Not oCell.ContainsKey("src") Then Return ""
@@ -299,8 +288,6 @@ Partial Public Class ExcelView
 
         Return hrefT
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeHrefForUrl(ByRef oCell As Hashtable, ByVal page As Web.UI.Page) As String
         If PubWeb.getProp(oCell, "v", "") = "" Then Return ""
 
@@ -332,9 +319,7 @@ Partial Public Class ExcelView
 
         Return hrefT
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function MakeTxt(ByRef oCell As Hashtable, ByVal r As Integer, ByVal c As Integer, ByVal kk As String, ByVal isNotStdRow As Boolean, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Integer) As String
         Dim ret As String = ""
         If oCell.ContainsKey("txt") Then
@@ -379,9 +364,7 @@ Partial Public Class ExcelView
 
         Return ret
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function GetPicFileToLocal(ByVal sPicNo As String, ByVal thisConn As connInfo, Optional ByRef path As String = "", Optional ByVal picOrLink As Integer = 1) As String
         Dim f As String = ""
         Dim m As CLDBM.cESM = New CLDBM.cESM()
@@ -396,9 +379,7 @@ Partial Public Class ExcelView
         End If
         Return f
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetPicAfterSelected(ByVal kk As String, ByVal thisConn As connInfo, ByVal page As Web.UI.Page, ByRef arrFill As ArrayList)
         Dim btCode As Integer
         Dim bT As Long
@@ -483,7 +464,6 @@ Partial Public Class ExcelView
             End If
         End While
     End Sub
-#End If
 
     Private Shared Function GetHrefHtmlCss_(ByRef oCell As Hashtable) As String
         Dim hrefT As String

@@ -6,7 +6,6 @@ Imports System.Web
 Namespace ESWeb10.ESWeb10
     Partial Public Class JsonTools
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function Xml2Json(node As XmlElement, Optional needESC As Boolean = True) As String
             Dim atts As XmlAttributeCollection = node.Attributes
             Dim ice As System.Collections.IEnumerator = atts.GetEnumerator
@@ -72,7 +71,6 @@ Namespace ESWeb10.ESWeb10
 
             Return sb.ToString
         End Function
-#End If
 
         ''' <summary>
         ''' 将arraylist内容包括内容的arraylist 转换为JSON文本
@@ -80,7 +78,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="arr"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function toJson(ByVal arr As Object, Optional needESC As Boolean = True) As String
             Dim tp As String = arr.GetType.Name.ToLower
             Dim obj As Object
@@ -148,7 +145,6 @@ Namespace ESWeb10.ESWeb10
 
             Return sb.ToString
         End Function
-#End If
 
         Private Shared Function toJSON_toString(ByVal s As String, needESC As Boolean) As String
             s = toJSON_execTranslate(s)
@@ -164,7 +160,6 @@ Namespace ESWeb10.ESWeb10
             Return s
         End Function
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function toJSON_execTranslate(ByVal s As String) As String
             s = s.Replace("\", "\\")
             s = s.Replace(vbCrLf, "\n\r")
@@ -175,10 +170,8 @@ Namespace ESWeb10.ESWeb10
             s = s.Replace("""", "\""") '补充双引号转义
             Return s
         End Function
-#End If
 
         'Range arrayList hashtable-用hashtable做json转换 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function JSONto(source As String) As Object
             Dim isAy As Boolean = False
             Dim isHt As Boolean = False
@@ -242,7 +235,6 @@ Namespace ESWeb10.ESWeb10
 
             Return res
         End Function
-#End If
 
         ''' <summary>
         ''' 清除转义字符
@@ -250,7 +242,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="s"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function clearReg(s As String) As String
             s = s.Replace("\\", Chr(27))
             s = s.Replace("\n", vbLf)
@@ -261,7 +252,6 @@ Namespace ESWeb10.ESWeb10
             s = s.Replace(Chr(27), "\")
             Return s
         End Function
-#End If
 
         ''' <summary>
         ''' 提取json串中key,value,或者value 之后清楚之前该部分的字符串

@@ -1887,7 +1887,7 @@ Partial Public Class Main1
         [oR] = oRepo.GetAll(filter)
         If oRepo.ErrNumber = 0 Then
             For i As Integer = 0 To [oR].Count - 1
-                PubWeb.f_appItemToList([oR].Item(i).RuleId, sRules, ",", True)
+                pubfunc.f_appItemToList([oR].Item(i).RuleId, sRules, ",", True)
             Next
         End If
         oScript += "ES.ActiveBook.rulesBeforeSave = """ & sRules & """;" + vbCrLf

@@ -47,23 +47,17 @@ Namespace ESWeb10.ESWeb10
         Private Shared m_oRuleInsDetails As cRuleInsDetails
 
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New()
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal oBaseBook As BaseBook)
             setBaseBook(oBaseBook)
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public ReadOnly Property errDescription() As String
             Get
                 errDescription = errDesc
             End Get
         End Property
-#End If
         '********************************************************************
         '
         '功能､機能:初始化错误
@@ -88,7 +82,6 @@ Namespace ESWeb10.ESWeb10
             errNumber = num
             errDesc = desc
         End Sub
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Private Sub setBaseBook(ByVal basebook As BaseBook)
             moBaseBook = basebook
             m_oTabs = moBaseBook.Tables
@@ -98,9 +91,7 @@ Namespace ESWeb10.ESWeb10
             m_oRuleInsDetails = moBaseBook.RuleInsDetails
 
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function Rule_Apply(ByVal useBy As String, ByVal rules As String, ByVal inputRoot As XmlElement, ByVal thisconn As connInfo, ByVal rm As System.Resources.ResourceManager, ByRef oBaseBook As BaseBook, Optional ByRef hasOps As Boolean = False,
            Optional ByRef expanded As Boolean = False, _
            Optional ByVal expandThenReturn As Boolean = False, _
@@ -175,7 +166,6 @@ Namespace ESWeb10.ESWeb10
 
             Return True
         End Function
-#End If
         '2011.8.22 运行规则
         Private Function Apply(ByVal rules As String,
            ByVal inputRoot As XmlElement,
@@ -251,7 +241,7 @@ Namespace ESWeb10.ESWeb10
                 ' is in rules, expandThenReturn stops here before the query runs.
                 If oRule.FillManner.IfDelRow And oDestTab.RecNum > 2 Then
                     expanded = True
-                    If PubWeb.f_itemExists(oRule.RuleId, rules, ",") Then
+                    If pubfunc.f_itemExists(oRule.RuleId, rules, ",") Then
                         If expandThenReturn Then Return True
                     End If
                 End If
@@ -288,7 +278,7 @@ Namespace ESWeb10.ESWeb10
                 End If
 
                 ' Same early return after the query, for requested rules that expanded the table.
-                If PubWeb.f_itemExists(oRule.RuleId, rules, ",") Then
+                If pubfunc.f_itemExists(oRule.RuleId, rules, ",") Then
                     If expanded Then
 
 
@@ -383,7 +373,6 @@ skipTheRule:
             Return True
         End Function
         '2012.5.24 执行规则
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function ExecURule(ByVal rules As String, ByVal ruleNames As String, ByVal thisconn As connInfo, ByVal rm As System.Resources.ResourceManager, ByRef oBaseBook As BaseBook, Optional ByRef openIds As String = "",
                                  Optional ByVal formFile As String = "") As Boolean
 
@@ -421,7 +410,7 @@ skipTheRule:
                 sNoExistRuleNames = ruleNames
             ElseIf oRules.Count <> cntRules Then
                 For i = 0 To cntRules - 1
-                    If Not Pubfunc.f_itemExists(oRules(i).RuleName, ruleNames, ",") Then Call PubWeb.f_appItemToList(tRuleNames(i), sNoExistRuleNames, ",", True)
+                    If Not Pubfunc.f_itemExists(oRules(i).RuleName, ruleNames, ",") Then Call pubfunc.f_appItemToList(tRuleNames(i), sNoExistRuleNames, ",", True)
                 Next
             End If
             If Len(sNoExistRuleNames) > 0 Then
@@ -439,7 +428,6 @@ skipTheRule:
 
             Return True
         End Function
-#End If
         '2010.4.7
         Private Sub Rule_doAfterQry_(ByRef rule As cRuleQry, ByVal needFill As Boolean, ByVal fillNotMatched As Boolean, ByVal insBatch As String, ByRef hFldCleared As Dictionary(Of String, Integer), ByVal hasMatchRng As Boolean, ByRef matchRng As xlRng, ByRef startR As Integer)
             Dim sDestFlds As String = ""
@@ -651,13 +639,13 @@ skipTheRule:
                     ' only when it is not an Eform.
                     PubWeb.f_mergeSet(fldsTriggerAutoId, fld.TriggerAutoId, ",")
                     If t.style <> CESEnum_TabStyle.simple Then
-                        PubWeb.f_appItemToList(t.LocalName, bindTabs, ",", True)
+                        pubfunc.f_appItemToList(t.LocalName, bindTabs, ",", True)
                     End If
                 End If
                 If Not String.IsNullOrEmpty(fld.TriggerEncode) Then
                     PubWeb.f_mergeSet(fldsTriggerEncode, fld.TriggerEncode, ",")
                     If t.style <> CESEnum_TabStyle.simple Then
-                        PubWeb.f_appItemToList(t.LocalName, bindTabsEncode, ",", True)
+                        pubfunc.f_appItemToList(t.LocalName, bindTabsEncode, ",", True)
                     End If
                 End If
                 fld = Nothing
@@ -792,7 +780,7 @@ skipTheRule:
                             If oFld IsNot Nothing Then
                                 ' Only fields that exist in their table are kept. Each listed
                                 ' table is then loaded with its list, which may be empty.
-                                PubWeb.f_appItemToList(tTmp, lidOfFldClection.Item(sTmp), ",", True)
+                                pubfunc.f_appItemToList(tTmp, lidOfFldClection.Item(sTmp), ",", True)
 
                             End If
 
@@ -820,7 +808,7 @@ skipTheRule:
                     sTmp = ""
                     For Each fldElmt In tabnode.ChildNodes
                         If fldElmt.GetAttribute("id") > 0 Then
-                            PubWeb.f_appItemToList("F" & fldElmt.GetAttribute("id"), sTmp, ",", True)
+                            pubfunc.f_appItemToList("F" & fldElmt.GetAttribute("id"), sTmp, ",", True)
 
                         End If
                     Next
@@ -853,7 +841,7 @@ skipTheRule:
                                 For k = 0 To lmaxFld
                                     tTmp = tIdOfFld(k)
                                     If oTab(tTmp) IsNot Nothing Then
-                                        PubWeb.f_appItemToList(tTmp, sFldsOfTab, ",", True)
+                                        pubfunc.f_appItemToList(tTmp, sFldsOfTab, ",", True)
 
                                         sTmp = PubWeb.f_setMinus(sTmp, tTmp, ",")
                                     End If
@@ -869,7 +857,6 @@ skipTheRule:
             Next
         End Sub
         '
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys,
             ByVal thisBook As BookProp,
             ByVal tsNode As XmlElement, ByRef OpenDoRule As String, ByVal sChangedFlds As String)
@@ -893,13 +880,11 @@ skipTheRule:
             GetRules(OpenDoRule, sChangedFlds, tsNode)
 
         End Sub
-#End If
 
         ''' <summary>
         ''' Picks rules whose Op list shares an item with op. The cRules overload below does the
         ''' same, so keep both in step.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetQryRules(ByRef oRules As cRuleQrys, ByRef ruleIds As String, ByVal op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "", Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
             If oRules.Count = 0 Then Exit Sub
             Dim i, iHide As Integer
@@ -907,25 +892,23 @@ skipTheRule:
             For i = 0 To oRules.Count - 1
                 ruleType = oRules.Item(i).RuleType
                 If PubWeb.f_hasIntersection(oRules.Item(i).Op, op, ",") Then
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
-                    PubWeb.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
+                    pubfunc.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
                     iHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                    PubWeb.f_appItemToList(CStr(iHide), appHides, ",", False)
+                    pubfunc.f_appItemToList(CStr(iHide), appHides, ",", False)
                     If iHide = 1 Then
                         ' Descriptions are joined with "###", so commas inside a description don't
                         ' split it. A hidden rule adds a single space so positions stay aligned
                         ' with ids, types and appHides.
-                        PubWeb.f_appItemToList(" ", ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(" ", ruleDescs, "###", False)
                     Else
-                        PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
                     End If
                 End If
             Next
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetQryRules(ByRef oRules As cRules, ByRef ruleIds As String, ByVal op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "", Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
             If oRules.Count = 0 Then Exit Sub
             Dim i, iHide As Integer
@@ -933,22 +916,20 @@ skipTheRule:
             For i = 0 To oRules.Count - 1
                 ruleType = oRules.Item(i).RuleType
                 If PubWeb.f_hasIntersection(oRules.Item(i).Op, op, ",") Then
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
-                    PubWeb.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
+                    pubfunc.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
                     iHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                    PubWeb.f_appItemToList(CStr(iHide), appHides, ",", False)
+                    pubfunc.f_appItemToList(CStr(iHide), appHides, ",", False)
                     If iHide = 1 Then
-                        PubWeb.f_appItemToList(" ", ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(" ", ruleDescs, "###", False)
                     Else
-                        PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
                     End If
                 End If
             Next
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub GetRules(ByRef rules As String, ByVal sChangedFlds As String, ByRef tsRoot As XmlElement)
             If sChangedFlds.Length > 0 Then
                 ' Pairs like "a:F3;b:F7" keep the part after the colon, giving "F3,F7". A colon at
@@ -958,7 +939,7 @@ skipTheRule:
                     sChangedFlds = ""
                     Dim i As Integer
                     For i = 0 To UBound(tFlds)
-                        PubWeb.f_appItemToList(Split(tFlds(i), ":")(1), sChangedFlds, ",", True)
+                        pubfunc.f_appItemToList(Split(tFlds(i), ":")(1), sChangedFlds, ",", True)
                     Next
                 End If
                 ' Every "F" is removed, so "F3,F7" becomes "3,7" to compare with @i.
@@ -970,17 +951,15 @@ skipTheRule:
 
                     Dim thisFld As XmlElement
                     For Each thisFld In node
-                        PubWeb.f_appItemToList(thisFld.GetAttribute("rules"), rules, ",", True)
+                        pubfunc.f_appItemToList(thisFld.GetAttribute("rules"), rules, ",", True)
                     Next
                 End If
             End If
         End Sub
-#End If
         ''' <summary>
         ''' Each comma item is sheet:row:col, where row or col may be "n" or "a-b". Item results are
         ''' joined by commas, and cells of a range by cstSplitInV.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function getTreeParams(ByVal params As String, ByVal arrV As ArrayList, ByVal thisR As Integer, ByVal thisC As Integer) As String
 
             '格式0:n:c,0:0:c-d,0:0-2:2,0:0-2:c-d,"
@@ -1041,7 +1020,6 @@ skipTheRule:
                 End If
             Next
         End Function
-#End If
         '2010.12.8
         Private Sub expandArrV0(ByRef arrV As ArrayList, ByVal insertAt As String, ByVal sheetNo As Integer, ByVal baseRC As Integer, _
                  ByVal insertNum As Integer, ByVal match As Boolean, ByVal tpRoot As XmlElement, ByVal tId As Integer, _

@@ -117,7 +117,7 @@ Partial Public Class SelGrid
                         '如果 strAssignedUsers 不为空，则判断当前用户是否在候选人中
                         If Not (String.IsNullOrEmpty(strAssignedUsers)) Then
                             ' When a candidate list exists, only users in that list are kept.
-                            If Not (PubWeb.f_itemExists(objUser.Id, strAssignedUsers, ",")) Then
+                            If Not (pubfunc.f_itemExists(objUser.Id, strAssignedUsers, ",")) Then
                                 Continue For
                             End If
                         End If

@@ -45,7 +45,6 @@ Partial Public Class WebBook
     ''' A non-null localDba replaces the one in conn. The ESM connection is opened here, before any
     ''' other call.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByRef conn As connInfo, ByRef localDba As CLDBCommon.IDBAccessor)
         thisConn = conn
         If localDba IsNot Nothing Then
@@ -53,25 +52,20 @@ Partial Public Class WebBook
         End If
         Call connESM_()
     End Sub
-#End If
     ''' <summary>
     ''' Also loads this instance's template from the book's RtId.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function loadFromSession(ByRef thisBookData As BookData) As BaseBook
         Dim bki As BaseBook
         bki = New BaseBook(thisConn, thisBookData, False, Nothing, False)
         SetThisBookPropOnTmp_(bki.BookProp)
         Return bki
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
-#End If
     Private Sub ResetErr_()
         errNumber = 0
         errDesc = ""
@@ -90,7 +84,6 @@ Partial Public Class WebBook
     ''' with errNumber and errDesc set, and exceptions do not escape. COM errors keep their code;
     ''' all others become -201.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function NewBook(ByRef thisBook As BookProp, Optional ByVal userId As Integer = 0, Optional ByVal lastRepref As String = "", _
             Optional ByVal lastKK As String = "", Optional ByVal TransPara As Hashtable = Nothing, Optional ByVal noFormatConditions As Boolean = False, _
                        Optional onlyShowCompletedFlds As Boolean = False) As BaseBook
@@ -194,16 +187,13 @@ Partial Public Class WebBook
         End Try
         Return nb
     End Function
-#End If
 
     '-- MakeTpRoot, 生成模板定义的xml(文档节点), 
     '-- TpRoot_, 移入Mod_Book_Build.Module1, 包括: Save_, LoadLayout_, MakeRcRoot_,...
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub MakeTpRoot(ByRef TpRoot As XmlElement, ByVal thisBook As BookProp)
         SetThisBookPropOnTmp_(thisBook)
         MakeTpRoot_(TpRoot, thisBook)
     End Sub
-#End If
     ''' <summary>
     ''' Builds "ruleId:seconds;" for each interval rule, multiplying minutes by 60. HInterval 5 in
     ''' min gives "&lt;RuleId&gt;:300;". Needs m_oRuleQrys, which TmpInstance_ loads.
@@ -253,17 +243,17 @@ Partial Public Class WebBook
         For i = 0 To m_oRuleQrys.Count - 1
             ' Only click-triggered query rules flagged AppMenu are offered, while every update
             ' rule flagged AppMenu is.
-            If PubWeb.f_itemExists(CStr(CESEnum_RuleOp.Click), m_oRuleQrys.Item(i).Op, ",") AndAlso m_oRuleQrys.Item(i).AppMenu Then
-                Call PubWeb.f_appItemToList(m_oRuleQrys.Item(i).RuleId, QryRuleIDs, ",", True)
-                Call PubWeb.f_appItemToList(m_oRuleQrys.Item(i).RuleName, QryRuleNames, ",", True)
-                Call PubWeb.f_appItemToList(CStr(m_oRuleQrys.Item(i).RuleType), QryRuleType, ",", False)
+            If pubfunc.f_itemExists(CStr(CESEnum_RuleOp.Click), m_oRuleQrys.Item(i).Op, ",") AndAlso m_oRuleQrys.Item(i).AppMenu Then
+                Call pubfunc.f_appItemToList(m_oRuleQrys.Item(i).RuleId, QryRuleIDs, ",", True)
+                Call pubfunc.f_appItemToList(m_oRuleQrys.Item(i).RuleName, QryRuleNames, ",", True)
+                Call pubfunc.f_appItemToList(CStr(m_oRuleQrys.Item(i).RuleType), QryRuleType, ",", False)
             End If
         Next
         For i = 0 To m_oRuleUpds.Count - 1
             If m_oRuleUpds.Item(i).AppMenu Then
-                Call PubWeb.f_appItemToList(m_oRuleUpds.Item(i).RuleId, QryRuleIDs, ",", True)
-                Call PubWeb.f_appItemToList(m_oRuleUpds.Item(i).RuleName, QryRuleNames, ",", True)
-                Call PubWeb.f_appItemToList(CStr(m_oRuleUpds.Item(i).RuleType), QryRuleType, ",", False)
+                Call pubfunc.f_appItemToList(m_oRuleUpds.Item(i).RuleId, QryRuleIDs, ",", True)
+                Call pubfunc.f_appItemToList(m_oRuleUpds.Item(i).RuleName, QryRuleNames, ",", True)
+                Call pubfunc.f_appItemToList(CStr(m_oRuleUpds.Item(i).RuleType), QryRuleType, ",", False)
             End If
         Next
         If QryRuleIDs.Length <> 0 Then
@@ -544,14 +534,14 @@ Partial Public Class WebBook
         If Not ptors Is Nothing Then
             cNodes = ptors.SelectNodes("*[@paramsymbol=" & CStr(CESEnum_ValueType.field) & "]")
             For Each cNode In cNodes
-                PubWeb.f_appItemToList(GetRtfIdInPara_(cNode.GetAttribute("paramname")), sPNames, ",", True)
+                pubfunc.f_appItemToList(GetRtfIdInPara_(cNode.GetAttribute("paramname")), sPNames, ",", True)
             Next
         End If
 
         cNodes = oFRoot.SelectNodes("rtts/t/f")
         If cNodes.Count > 0 Then
             For Each cNode In cNodes
-                PubWeb.f_appItemToList(cNode.GetAttribute("id"), sPNames, ",", True)
+                pubfunc.f_appItemToList(cNode.GetAttribute("id"), sPNames, ",", True)
             Next
         End If
         If sPNames.Length > 0 Then
@@ -559,7 +549,7 @@ Partial Public Class WebBook
             If oFNode.HasAttribute("tpara") Then
                 dc = oFNode.GetAttribute("tpara")
                 For Each sf As String In sPNames.Split(","c)
-                    PubWeb.f_appItemToList(sf, dc, ",", True)
+                    pubfunc.f_appItemToList(sf, dc, ",", True)
                 Next
                 sPNames = dc
             End If
@@ -708,7 +698,6 @@ Partial Public Class WebBook
     ''' Exceptions are caught and stored as -201 with their message. The method returns normally, so
     ''' callers read errNumber.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub ProcView_(ByRef thisBook As BookProp, _
                 ByRef tpRoot As XmlElement, ByRef printProp As String _
                 , ByRef inputsRoot As XmlElement _
@@ -805,9 +794,7 @@ Partial Public Class WebBook
             Exit Sub
         End Try
     End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function GetLinkFlds() As String
         Dim s As String = ""
         Dim ft As ESRtField
@@ -824,7 +811,6 @@ Partial Public Class WebBook
         Next
         Return s
     End Function
-#End If
 
     '-- case_setArea 与 caseSetRc,caseSetSht 合并 有吗？
     Private Sub case_setArea(ByRef tsNode As XmlElement, ByVal sLockFlds As String, ByVal sHiddenFlds As String, _
@@ -999,7 +985,6 @@ Partial Public Class WebBook
     ''' Hashtable.Add throws on a key already present, so this must run once per instance on an
     ''' empty maMenus. The values used are "hidden", "show" and "disable".
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealMenu(ByVal thisBook As BookProp)
 
         If thisBook.IsReadOnly = True Then
@@ -1087,12 +1072,9 @@ Partial Public Class WebBook
         End If
 
     End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealRuleMenu(ByVal btnName As String, ByVal sText As String)
         maRuleMenus.Add(btnName, sText)
     End Sub
-#End If
     Private Sub dealMenu_hideAllBtn()
         maMenus.Add("btnSave", "hidden")
         maMenus.Add("btnQry", "hidden")
@@ -1106,7 +1088,6 @@ Partial Public Class WebBook
     ''' merges the copied field keys into changedFlds per table and sets bNoClearDetail when a
     ''' non-group table received rows.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function noClear(ByVal sLastKK As String, ByVal kk As String, _
                         ByRef bNoClearDetail As Boolean, ByRef changedFlds As String) As Boolean
         ' 取消不清空属性 2007/02/22
@@ -1177,11 +1158,11 @@ Partial Public Class WebBook
                                 End Using
 
                             End If
-                            PubWeb.f_appItemToList(fldKey, dt, ",", True)
+                            pubfunc.f_appItemToList(fldKey, dt, ",", True)
                             '在自动明细表不清空的处理
-                            PubWeb.f_appItemToList(fldKey, sNoClearFlds, ",", True)
+                            pubfunc.f_appItemToList(fldKey, sNoClearFlds, ",", True)
                             If oT.Style = CESEnum_TabStyle.row_tab Then
-                                PubWeb.f_appItemToList(fldKey, itemsD(.HeadMark), ",", True)
+                                pubfunc.f_appItemToList(fldKey, itemsD(.HeadMark), ",", True)
                             End If
                         End If
                     End With
@@ -1242,7 +1223,6 @@ Partial Public Class WebBook
 
         Return True
     End Function
-#End If
 
     '-- 2010/09/10, 从不清空中分离出来的函数
     Private Sub TransData(ByVal TransPara As Hashtable, ByRef changedFlds As String, ByVal kk As String)
@@ -1309,7 +1289,7 @@ Partial Public Class WebBook
                 vFlds = vKey
                 If totFlds.ContainsKey(vFlds) Then
                     flds = totFlds(vFlds)
-                    PubWeb.f_appItemToList(key, flds, ",", True)
+                    pubfunc.f_appItemToList(key, flds, ",", True)
                     totFlds(vFlds) = flds
                 Else
                     totFlds.Add(vFlds, key)
@@ -1389,7 +1369,6 @@ Partial Public Class WebBook
     ''' "a.b" only "b" is matched, and for "a.b.c" also only "b". Returns Nothing and leaves tab
     ''' unchanged when nothing matches.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFldObj(ByVal FldName As String, tabs As ESRtTables, ByRef tab As ESRtTable) As ESRtField
         Dim isFull As Boolean
         Dim t, f As Integer
@@ -1435,13 +1414,11 @@ Partial Public Class WebBook
         tab = tsT
         Return tsF
     End Function
-#End If
 
     ''' <summary>
     ''' Clears clientHash and fills clientHash("treeSpec") for tree-select fields that have a tree,
     ''' and for every dynamic field.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetTreeInfo(ByRef clientHash As Hashtable, ByRef tpRoot As XmlElement, ByRef tsNode As XmlElement)
         clientHash.Clear()
         Dim oSNode As XmlElement
@@ -1492,7 +1469,6 @@ Partial Public Class WebBook
             End If
         Next
     End Sub
-#End If
 
     ''' <summary>
     ''' Entries are keyed "tree,fieldId", and the first entry wins. The value is [fieldId, list],
@@ -1557,7 +1533,6 @@ gotTreeFilterInfo:
 
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Enum clickedBtnSave
         '- 保存按钮点击状态
         '    notClicked = 0: 未点击
@@ -1565,7 +1540,6 @@ gotTreeFilterInfo:
         notClicked = 0
         clicked = 1
     End Enum
-#End If
 End Class
 
 End Namespace

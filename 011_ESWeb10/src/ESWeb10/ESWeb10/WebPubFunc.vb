@@ -13,7 +13,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="name"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetSettings(ByVal name As String, Optional defaultV As Object = Nothing) As Object
             Dim val As Object = System.Configuration.ConfigurationManager.AppSettings.Item(name)
             If val IsNot Nothing Then Return val
@@ -21,9 +20,7 @@ Namespace ESWeb10.ESWeb10
 
             Return ""
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetRequest(request As HttpRequest, name As String, Optional defaultV As Object = Nothing) As Object
 
             Dim val = request.QueryString(name)
@@ -32,7 +29,6 @@ Namespace ESWeb10.ESWeb10
 
             Return val
         End Function
-#End If
 
 
         ''' <summary>
@@ -44,7 +40,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="key"></param>
         ''' <param name="val"></param>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SaveCookie(request As HttpRequest, response As HttpResponse, name As String, key As String, val As String, Optional path As String = "")
             If request.Cookies.Item(name) IsNot Nothing AndAlso String.IsNullOrEmpty(request.Cookies(name).Item(key)) = False AndAlso request.Cookies(name).Item(key).Equals(val) = True Then
                 Exit Sub
@@ -55,7 +50,6 @@ Namespace ESWeb10.ESWeb10
             response.Cookies.Item(name).Expires = Now.AddYears(1)
 
         End Sub
-#End If
 
         ''' <summary>
         ''' 获取保存的cookie的值，如果为nothing，返回默认值
@@ -65,7 +59,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="key"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetCookie(request As HttpRequest, name As String, key As String, Optional defaultV As String = "") As String
             Dim res As String = defaultV
             If request.Cookies.Item(name) IsNot Nothing AndAlso String.IsNullOrEmpty(request.Cookies.Item(name).Item(key)) = False Then
@@ -74,9 +67,7 @@ Namespace ESWeb10.ESWeb10
 
             Return res
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub LinkStyle(page As Page, styleLink As String)
             Dim linkObj As HtmlLink
             linkObj = New HtmlLink()
@@ -87,9 +78,7 @@ Namespace ESWeb10.ESWeb10
 
             page.Header.Controls.Add(linkObj)
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub LinkJs(page As Page, jsUrl As String)
             Dim jsObj As HtmlGenericControl
             jsObj = New HtmlGenericControl
@@ -98,22 +87,18 @@ Namespace ESWeb10.ESWeb10
             jsObj.Attributes.Add("src", page.ResolveClientUrl(jsUrl))
             page.Header.Controls.Add(jsObj)
         End Sub
-#End If
 
         ''' <summary>
         ''' 获取一个加载js的版本号，我们需要页面上加载相同版本号的js与css
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Function GetSrcVer() As String
 
             Return "?v=" & m_sVer
 
         End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Shared Sub SetSrcVer(v As String)
 
             If String.IsNullOrEmpty(v) Then Exit Sub
@@ -122,7 +107,6 @@ Namespace ESWeb10.ESWeb10
             End If
 
         End Sub
-#End If
 
     End Class
 End Namespace

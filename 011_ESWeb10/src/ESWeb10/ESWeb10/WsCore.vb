@@ -128,7 +128,7 @@ Namespace ESWeb10.ESWeb10
                 dateFieldsOfOneTable = GetDateFieldsInRs(rs)
 
                 If Not String.IsNullOrEmpty(dateFieldsOfOneTable) Then
-                    PubWeb.f_appItemToList(dateFieldsOfOneTable, dateFields, "|", False)
+                    pubfunc.f_appItemToList(dateFieldsOfOneTable, dateFields, "|", False)
                 End If
 
 
@@ -182,7 +182,7 @@ Namespace ESWeb10.ESWeb10
             Dim dateFields As String = ""
             For i As Integer = 0 To rs.fieldCount - 1
                 If rs.fieldType(i) = ESDataTypes.ESDatetime Then
-                    PubWeb.f_appItemToList(rs.fieldName(i), dateFields, ",", True)
+                    pubfunc.f_appItemToList(rs.fieldName(i), dateFields, ",", True)
                 End If
             Next
 

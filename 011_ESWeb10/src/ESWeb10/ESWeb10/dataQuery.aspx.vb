@@ -493,11 +493,11 @@ NoData:
 
             If Not m_sPicCols = "" Or Not m_sLinkCols = "" Then
                 For i = 0 To rs.fieldCount - 1
-                    If PubWeb.f_itemExists(rs.fieldName(i), m_sPicCols, ",") Then
-                        PubWeb.f_appItemToList(CStr(i + 1), sPicCols, ",", True)
+                    If pubfunc.f_itemExists(rs.fieldName(i), m_sPicCols, ",") Then
+                        pubfunc.f_appItemToList(CStr(i + 1), sPicCols, ",", True)
                     End If
-                    If PubWeb.f_itemExists(rs.fieldName(i), m_sLinkCols, ",") Then
-                        PubWeb.f_appItemToList(CStr(i + 1), sLinkCols, ",", True)
+                    If pubfunc.f_itemExists(rs.fieldName(i), m_sLinkCols, ",") Then
+                        pubfunc.f_appItemToList(CStr(i + 1), sLinkCols, ",", True)
                     End If
                 Next
             End If
@@ -532,7 +532,7 @@ NoData:
                         ' to keep stored text from turning into markup.
                         objValue = objValue.Replace("<", "&lt;").Replace(">", "&gt;")
                     End If
-                    If sLinkCols <> "" AndAlso PubWeb.f_itemExists(CStr(i + 1), sLinkCols, ",") Then
+                    If sLinkCols <> "" AndAlso pubfunc.f_itemExists(CStr(i + 1), sLinkCols, ",") Then
                         ' minusPageCount is the row on this page and lShowDateCount the link
                         ' column within the row. Together they address the same slot MakeLinkNos
                         ' filled.
@@ -544,7 +544,7 @@ NoData:
                         ' slots built by MakeLinkNos.
                         lShowDateCount = lShowDateCount + 1
                     End If
-                    If Not IsDBNull(objValue) AndAlso Not String.IsNullOrEmpty(CStr(objValue)) AndAlso Not (String.IsNullOrEmpty(sPicCols)) AndAlso PubWeb.f_itemExists(CStr(i + 1), sPicCols, ",") Then
+                    If Not IsDBNull(objValue) AndAlso Not String.IsNullOrEmpty(CStr(objValue)) AndAlso Not (String.IsNullOrEmpty(sPicCols)) AndAlso pubfunc.f_itemExists(CStr(i + 1), sPicCols, ",") Then
                         m_arrPicN.Add("0-" & minusPageCount & "-" & (i + 1), objValue)
                     End If
                     datarow(i) = objValue
@@ -1022,11 +1022,11 @@ NoData:
         sLinkCols = "" : sLlkBCols = ""
         If Not m_arrPicCols(idx) = "" Or Not m_arrLinkCols(idx) = "" Then
             For n = 0 To Rs.fieldCount - 1
-                If PubWeb.f_itemExists(Rs.fieldName(n), m_arrPicCols(idx), ",") Then
-                    PubWeb.f_appItemToList(CStr(n + 1), sLlkBCols, ",", True)
+                If pubfunc.f_itemExists(Rs.fieldName(n), m_arrPicCols(idx), ",") Then
+                    pubfunc.f_appItemToList(CStr(n + 1), sLlkBCols, ",", True)
                 End If
-                If PubWeb.f_itemExists(Rs.fieldName(n), m_arrLinkCols(idx), ",") Then
-                    PubWeb.f_appItemToList(CStr(n + 1), sLinkCols, ",", True)
+                If pubfunc.f_itemExists(Rs.fieldName(n), m_arrLinkCols(idx), ",") Then
+                    pubfunc.f_appItemToList(CStr(n + 1), sLinkCols, ",", True)
                 End If
             Next
         End If
@@ -1043,7 +1043,7 @@ NoData:
                     datarow(n) = CStr(Rs.fields(n))
                 Else
                     Dim objVal As Object = Rs.fields(n).ToString()
-                    If sLinkCols <> "" AndAlso PubWeb.f_itemExists(CStr(n + 1), sLinkCols, ",") Then
+                    If sLinkCols <> "" AndAlso pubfunc.f_itemExists(CStr(n + 1), sLinkCols, ",") Then
                         If Not IsDBNull(objVal) AndAlso Not String.IsNullOrEmpty(CStr(objVal)) AndAlso m_arrLinkNos(i, j) IsNot Nothing Then
                             objVal = m_arrLinkNos(i, j).Split("|"c)(1)
                             m_arrLinkN.Add(Tab.Id & "-" & i & "-" & (n + 1), m_arrLinkNos(i, j).Split("|"c)(0))
@@ -1051,7 +1051,7 @@ NoData:
                         j = j + 1
                     End If
 
-                    If Not IsDBNull(objVal) AndAlso Not String.IsNullOrEmpty(CStr(objVal)) AndAlso Not (String.IsNullOrEmpty(sLlkBCols)) AndAlso PubWeb.f_itemExists(CStr(n + 1), sLlkBCols, ",") Then
+                    If Not IsDBNull(objVal) AndAlso Not String.IsNullOrEmpty(CStr(objVal)) AndAlso Not (String.IsNullOrEmpty(sLlkBCols)) AndAlso pubfunc.f_itemExists(CStr(n + 1), sLlkBCols, ",") Then
                         m_arrPicN.Add(Tab.Id & "-" & i & "-" & (n + 1), objVal)
                     End If
                     datarow(n) = objVal
@@ -1155,16 +1155,16 @@ NoData:
                 For colNum = 0 To .Fields.Count - 1
                     If .Fields.Item(colNum).BaseType = CESEnum_BaseType.ES_PICTURE Then
                         If .Fields.Item(colNum).Alias = "" Then
-                            PubWeb.f_appItemToList(.Fields.Item(colNum).Name, sPicCols, ",", True)
+                            pubfunc.f_appItemToList(.Fields.Item(colNum).Name, sPicCols, ",", True)
                         Else
-                            PubWeb.f_appItemToList(.Fields.Item(colNum).Alias, sPicCols, ",", True)
+                            pubfunc.f_appItemToList(.Fields.Item(colNum).Alias, sPicCols, ",", True)
                         End If
                     End If
                     If .Fields.Item(colNum).BaseType = CESEnum_BaseType.ES_LINKFILE Then
                         If .Fields.Item(colNum).Alias = "" Then
-                            PubWeb.f_appItemToList(.Fields.Item(colNum).Name, sLinkCols, ",", True)
+                            pubfunc.f_appItemToList(.Fields.Item(colNum).Name, sLinkCols, ",", True)
                         Else
-                            PubWeb.f_appItemToList(.Fields.Item(colNum).Alias, sLinkCols, ",", True)
+                            pubfunc.f_appItemToList(.Fields.Item(colNum).Alias, sLinkCols, ",", True)
                         End If
                     End If
                 Next
@@ -1190,16 +1190,16 @@ NoData:
                     For colNum = 0 To .Fields.Count - 1
                         If .Fields.Item(colNum).BaseType = CESEnum_BaseType.ES_PICTURE Then
                             If .Fields.Item(colNum).Alias = "" Then
-                                PubWeb.f_appItemToList(.Fields.Item(colNum).Name, sPicCols, ",", True)
+                                pubfunc.f_appItemToList(.Fields.Item(colNum).Name, sPicCols, ",", True)
                             Else
-                                PubWeb.f_appItemToList(.Fields.Item(colNum).Alias, sPicCols, ",", True)
+                                pubfunc.f_appItemToList(.Fields.Item(colNum).Alias, sPicCols, ",", True)
                             End If
                         Else
                             If .Fields.Item(colNum).BaseType = CESEnum_BaseType.ES_LINKFILE Then
                                 If .Fields.Item(colNum).Alias = "" Then
-                                    PubWeb.f_appItemToList(.Fields.Item(colNum).Name, sLinkCols, ",", True)
+                                    pubfunc.f_appItemToList(.Fields.Item(colNum).Name, sLinkCols, ",", True)
                                 Else
-                                    PubWeb.f_appItemToList(.Fields.Item(colNum).Alias, sLinkCols, ",", True)
+                                    pubfunc.f_appItemToList(.Fields.Item(colNum).Alias, sLinkCols, ",", True)
                                 End If
                             End If
                         End If

@@ -654,12 +654,12 @@ returnPoint:
             If Not m_sPicCols = "" Or Not m_sLinkCols = "" Then
                 '找到有图片字段的列号 
                 For j = 0 To rs.fieldCount - 1
-                    If PubWeb.f_itemExists(rs.fieldName(j), m_sPicCols, ",") Then
+                    If pubfunc.f_itemExists(rs.fieldName(j), m_sPicCols, ",") Then
                         ' Positions are one-based field numbers in a comma list.
-                        Call PubWeb.f_appItemToList(CStr(j + 1), PicColPos, ",", True)
+                        Call pubfunc.f_appItemToList(CStr(j + 1), PicColPos, ",", True)
                     End If
-                    If PubWeb.f_itemExists(rs.fieldName(j), m_sLinkCols, ",") Then
-                        Call PubWeb.f_appItemToList(CStr(j + 1), LinkColPos, ",", True)
+                    If pubfunc.f_itemExists(rs.fieldName(j), m_sLinkCols, ",") Then
+                        Call pubfunc.f_appItemToList(CStr(j + 1), LinkColPos, ",", True)
                     End If
                 Next
             End If
@@ -698,7 +698,7 @@ returnPoint:
                     If rs.fieldType(j) = ESDataTypes.ESString AndAlso column IsNot DBNull.Value AndAlso Not String.IsNullOrEmpty(column) Then
                         column = column.Replace("<", "&lt;").Replace(">", "&gt;")
                     End If
-                    If LinkColPos <> "" AndAlso PubWeb.f_itemExists(CStr(j + 1), LinkColPos, ",") Then
+                    If LinkColPos <> "" AndAlso pubfunc.f_itemExists(CStr(j + 1), LinkColPos, ",") Then
                         ' i1 counts the link columns seen so far in this row and selects the
                         ' matrix column. It restarts at 0 for every row.
                         If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso m_arrLinkNos(k, i1) IsNot Nothing Then
@@ -709,7 +709,7 @@ returnPoint:
                         End If
                         i1 = i1 + 1
                     End If
-                    If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso Not String.IsNullOrEmpty(PicColPos) AndAlso PubWeb.f_itemExists(CStr(j + 1), PicColPos, ",") Then
+                    If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso Not String.IsNullOrEmpty(PicColPos) AndAlso pubfunc.f_itemExists(CStr(j + 1), PicColPos, ",") Then
                         m_arrPicN.Add(tabId & "-" & k & "-" & CStr(j + 1), column)
                     End If
                     dtrow(j) = column
@@ -884,11 +884,11 @@ returnPoint:
         If Not m_arrPicCols(idx) = "" Or Not m_arrLinkCols(idx) = "" Then
             '找到有图片字段的列号 
             For i = 0 To oRS.fieldCount - 1
-                If PubWeb.f_itemExists(oRS.fieldName(i), m_arrPicCols(idx), ",") Then
-                    Call PubWeb.f_appItemToList(CStr(i + 1), PicColPos, ",", True)
+                If pubfunc.f_itemExists(oRS.fieldName(i), m_arrPicCols(idx), ",") Then
+                    Call pubfunc.f_appItemToList(CStr(i + 1), PicColPos, ",", True)
                 End If
-                If PubWeb.f_itemExists(oRS.fieldName(i), m_arrLinkCols(idx), ",") Then
-                    Call PubWeb.f_appItemToList(CStr(i + 1), LinkColPos, ",", True)
+                If pubfunc.f_itemExists(oRS.fieldName(i), m_arrLinkCols(idx), ",") Then
+                    Call pubfunc.f_appItemToList(CStr(i + 1), LinkColPos, ",", True)
                 End If
             Next
         End If
@@ -938,14 +938,14 @@ returnPoint:
                 If column Is Nothing Then
                     column = Convert.DBNull
                 End If
-                If LinkColPos <> "" AndAlso PubWeb.f_itemExists(CStr(i + 1), LinkColPos, ",") Then
+                If LinkColPos <> "" AndAlso pubfunc.f_itemExists(CStr(i + 1), LinkColPos, ",") Then
                     If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso m_arrLinkNos(rowNum, iCol) IsNot Nothing Then
                         column = m_arrLinkNos(rowNum, iCol).Split("|")(1)
                         m_arrLinkN.Add(Tab.Id & "-" & rowNum & "-" & CStr(i + 1), m_arrLinkNos(rowNum, iCol).Split("|")(0))
                     End If
                     iCol = iCol + 1
                 End If
-                If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso Not String.IsNullOrEmpty(PicColPos) AndAlso PubWeb.f_itemExists(CStr(i + 1), PicColPos, ",") Then
+                If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso Not String.IsNullOrEmpty(PicColPos) AndAlso pubfunc.f_itemExists(CStr(i + 1), PicColPos, ",") Then
                     '图片不做处理，仅是设置值
                     m_arrPicN.Add(Tab.Id & "-" & rowNum & "-" & CStr(i + 1), column)
                 End If
@@ -1057,16 +1057,16 @@ returnPoint:
                     ' Lists hold the alias when set, else the name, and callers match them against
                     ' rs.fieldName.
                     If tab.Fields(k).Alias = "" Then
-                        Call PubWeb.f_appItemToList(tab.Fields.Item(k).Name, pCols, ",", True)
+                        Call pubfunc.f_appItemToList(tab.Fields.Item(k).Name, pCols, ",", True)
                     Else
-                        Call PubWeb.f_appItemToList(tab.Fields.Item(k).Alias, pCols, ",", True)
+                        Call pubfunc.f_appItemToList(tab.Fields.Item(k).Alias, pCols, ",", True)
                     End If
                 End If
                 If tab.Fields.Item(k).BaseType = CESEnum_BaseType.Link Then
                     If tab.Fields(k).Alias = "" Then
-                        Call PubWeb.f_appItemToList(tab.Fields.Item(k).Name, lnkCols, ",", True)
+                        Call pubfunc.f_appItemToList(tab.Fields.Item(k).Name, lnkCols, ",", True)
                     Else
-                        Call PubWeb.f_appItemToList(tab.Fields.Item(k).Alias, lnkCols, ",", True)
+                        Call pubfunc.f_appItemToList(tab.Fields.Item(k).Alias, lnkCols, ",", True)
                     End If
                 End If
             Next
@@ -1086,15 +1086,15 @@ returnPoint:
                 For k = 0 To tab.Fields.Count - 1
                     If tab.Fields.Item(k).BaseType = CESEnum_BaseType.Pic Then
                         If tab.Fields(k).Alias = "" Then
-                            Call PubWeb.f_appItemToList(tab.Fields.Item(k).Name, pCols, ",", True)
+                            Call pubfunc.f_appItemToList(tab.Fields.Item(k).Name, pCols, ",", True)
                         Else
-                            Call PubWeb.f_appItemToList(tab.Fields.Item(k).Alias, pCols, ",", True)
+                            Call pubfunc.f_appItemToList(tab.Fields.Item(k).Alias, pCols, ",", True)
                         End If
                     ElseIf tab.Fields.Item(k).BaseType = CESEnum_BaseType.Link Then
                         If tab.Fields(k).Alias = "" Then
-                            Call PubWeb.f_appItemToList(tab.Fields.Item(k).Name, lnkCols, ",", True)
+                            Call pubfunc.f_appItemToList(tab.Fields.Item(k).Name, lnkCols, ",", True)
                         Else
-                            Call PubWeb.f_appItemToList(tab.Fields.Item(k).Alias, lnkCols, ",", True)
+                            Call pubfunc.f_appItemToList(tab.Fields.Item(k).Alias, lnkCols, ",", True)
                         End If
                     End If
                 Next

@@ -151,7 +151,7 @@ Public Class Main_head
             Dim nBannerId As Integer = oBanner.BannerId
             If nBannerId = thisConn.m_oUserOption.DftBanner AndAlso thisConn.m_oUserOption.DftBanner > 0 _
                 AndAlso oBanner.BuiltInId <> 4 _
-                AndAlso Not PubWeb.f_itemExists(oBanner.BannerId, sHiddenBanners, ",") Then
+                AndAlso Not pubfunc.f_itemExists(oBanner.BannerId, sHiddenBanners, ",") Then
                 Session.Item("bannerId") = nBannerId
                 bSetDeftBanner = True
             End If
@@ -164,7 +164,7 @@ Public Class Main_head
                 End If
             End If
             If Not oBanner.BuiltIn Then
-                If PubWeb.f_itemExists(oBanner.BannerId, sHiddenBanners, ",") Then
+                If pubfunc.f_itemExists(oBanner.BannerId, sHiddenBanners, ",") Then
                     bIsBannerShown = True
                 End If
             End If

@@ -9,7 +9,6 @@ Partial Public Class localDB
     ''' Returns False without rebuilding when a local database already exists and createDBAlways is
     ''' False. It also returns False when any step throws.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function NewDB(ByRef thisconn As connInfo, Optional path As String = "", Optional createDBAlways As Boolean = False) As Boolean
         If path Is Nothing Then path = ""
         If Not createDBAlways AndAlso thisconn.localDba IsNot Nothing Then Return False
@@ -37,8 +36,6 @@ Partial Public Class localDB
         End Try
         Return True
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     <CLSCompliant(False)>
     Public Shared Sub RcXml2LocalDB(root As System.Xml.XmlElement, rtId As String, kk As String, ByRef conn As CLDBCommon.IDBAccessor, localDBKey As String, Optional saveLinkAndPic As Boolean = False, Optional onSaveByXl As Boolean = False)
         ' All tables, links and pictures are written in one transaction. Any exception inside the
@@ -98,7 +95,6 @@ Partial Public Class localDB
             Throw ex
         End Try
     End Sub
-#End If
     Private Shared Sub Link2LocalDB(ByRef conn As CLDBCommon.IDBAccessor, ByRef root As System.Xml.XmlElement, kk As String)
         Dim oTable As New BOTable
         oTable.SetTableName("case_link", "", "", "", "")
@@ -508,7 +504,6 @@ Partial Public Class localDB
         End If
         Return CLDBCommon.ESDataTypes.DB_STRING
     End Function
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function getOpsHash(ByRef conn As CLDBCommon.IDBAccessor, kk As String) As Hashtable
         Dim oli As Hashtable
         Dim params As New CLDBCommon.cESParams
@@ -546,6 +541,5 @@ Partial Public Class localDB
             Return oli
         End Using
     End Function
-#End If
 End Class
 End Namespace

@@ -574,7 +574,7 @@ Partial Public Class popupList
             selectT.Columns.Add(mRm.GetString("S00087"))
 
             For i = 0 To rs.fieldCount - 1
-                If Not PubWeb.f_itemExists(i, sHid, ",") Then
+                If Not pubfunc.f_itemExists(i, sHid, ",") Then
                     sName = rs.fieldName(i)
                     dataT.Columns.Add(sName)
                     selectT.Columns.Add(sName)
@@ -598,7 +598,7 @@ Partial Public Class popupList
                 row = dataT.NewRow
                 j = 0
                 For index As Integer = 0 To rs.fieldCount - 1
-                    If Not PubWeb.f_itemExists(index, sHid, ",") Then
+                    If Not pubfunc.f_itemExists(index, sHid, ",") Then
                         j = j + 1
                         kv = rs.fields(index).value
                         If rs.fieldType(index) = CLDBCommon.ESDataTypes.ES_VTDATE AndAlso IsDate(kv) Then
@@ -640,7 +640,7 @@ Partial Public Class popupList
                         row = selectT.NewRow
                         j = 0
                         For index As Integer = 0 To rs.fieldCount - 1
-                            If Not PubWeb.f_itemExists(index, sHid, ",") Then
+                            If Not pubfunc.f_itemExists(index, sHid, ",") Then
                                 j = j + 1
                                 kv = strArray(i).Split(",")(j - 1)
                                 row.Item(j) = kv
@@ -687,7 +687,7 @@ Partial Public Class popupList
         Dim sFldId As Object = ""
         For i = 0 To Me.a_oList.CountListFld - 1
             With Me.a_oList.ListFld(i)
-                If .Hidden Then PubWeb.f_appItemToList(i + 1, sFldId, ",", True)
+                If .Hidden Then pubfunc.f_appItemToList(i + 1, sFldId, ",", True)
             End With
         Next
 
@@ -743,13 +743,13 @@ Partial Public Class popupList
             With Me.a_oList.ListFld(i)
                 htCol.Add(.FldId.ToString, i + 1)
                 If .BaseType = 6 OrElse .BaseType = 22 Then
-                    PubWeb.f_appItemToList(i + 1, bt, ",", True)
+                    pubfunc.f_appItemToList(i + 1, bt, ",", True)
                 End If
                 If .DispTotal Then
-                    PubWeb.f_appItemToList(.FldName & ":" & i + 1, hiddenProperty, "|", True)
+                    pubfunc.f_appItemToList(.FldName & ":" & i + 1, hiddenProperty, "|", True)
                 End If
                 If .BaseType = 7 Then
-                    PubWeb.f_appItemToList(i + 1, ItemLinkStr, ",", True)
+                    pubfunc.f_appItemToList(i + 1, ItemLinkStr, ",", True)
                 End If
             End With
 
@@ -774,7 +774,7 @@ Partial Public Class popupList
 
             End If
             f2 = Split(a(i), "->")(1)
-            PubWeb.f_appItemToList(f2, msFillFlds, ",", True)
+            pubfunc.f_appItemToList(f2, msFillFlds, ",", True)
 
             If Not m_bCallByTodoBatch Then
                 rcFld = moTpRoot.SelectSingleNode("ts/t/f[@i=" & f2 & "]")
@@ -1359,7 +1359,7 @@ Partial Public Class popupList
         Else
             m_Value = Mid(Node.Value, 2)
         End If
-        PubWeb.f_appItemToList(m_Value, v, cstSplitInV, True)
+        pubfunc.f_appItemToList(m_Value, v, cstSplitInV, True)
 
         If Node.ChildNodes.Count = 0 Then Exit Sub
 
@@ -1417,7 +1417,7 @@ Partial Public Class popupList
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(s) AndAlso PubWeb.f_itemExists(i, s, ",") Then
+            If Not String.IsNullOrEmpty(s) AndAlso pubfunc.f_itemExists(i, s, ",") Then
                 If Not IsDBNull(e.Item.DataItem(i)) AndAlso e.Item.DataItem(i).ToString <> "" Then
                     s1 = e.Item.DataItem(i)
                     If _tc.Attributes("picLoaded") = "1" Then
@@ -1431,7 +1431,7 @@ Partial Public Class popupList
 
                 End If
             End If
-            If Not String.IsNullOrEmpty(ItemLink) AndAlso PubWeb.f_itemExists(i, ItemLink, ",") Then
+            If Not String.IsNullOrEmpty(ItemLink) AndAlso pubfunc.f_itemExists(i, ItemLink, ",") Then
                 If Not IsDBNull(e.Item.DataItem(i)) AndAlso e.Item.DataItem(i).ToString <> "" Then
                     s1 = e.Item.DataItem(i)
                     If _tc.Attributes("picLoaded") = "1" Then

@@ -313,7 +313,7 @@ Namespace ESWeb10.ESWeb10
                 End If
                 '向服务器发送消息
                 If saveTempWi = False Then
-                    PubWeb.f_appItemToList(Me.thisBook.WiId, updList, ",", True)
+                    pubfunc.f_appItemToList(Me.thisBook.WiId, updList, ",", True)
 
                     '生成待办、待发消息
                     Dim myImMsg As New ImMsg
@@ -594,7 +594,7 @@ Namespace ESWeb10.ESWeb10
 
                 txtTId = Me.GridUser.Items.Item(i).FindControl("txtTId")
                 txtUser = Me.GridUser.Items.Item(i).FindControl("txtUser")
-                PubWeb.f_appItemToList(txtTId.Value & "-" & txtUser.Value, nextTaskList, "|", True)
+                pubfunc.f_appItemToList(txtTId.Value & "-" & txtUser.Value, nextTaskList, "|", True)
 
             Next
             Return nextTaskList

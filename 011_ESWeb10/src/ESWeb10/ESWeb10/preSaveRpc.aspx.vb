@@ -82,7 +82,7 @@ Partial Public Class RequestUrl_preSaveByXl
         oFF = oFR.GetAll(oFil)
         If oFR.ErrNumber = 0 Then
             For i = 0 To oFF.Count - 1
-                PubWeb.f_appItemToList(oFF(i).RuleId, sRuleId, ",", True)
+                pubfunc.f_appItemToList(oFF(i).RuleId, sRuleId, ",", True)
             Next
         End If
 

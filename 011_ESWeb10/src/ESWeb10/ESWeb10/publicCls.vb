@@ -1726,7 +1726,7 @@ Namespace ESWeb10.ESWeb10
             Dim sheet As ISheet = wb.CreateSheet("sheet1")
             Dim newRow As IRow = sheet.CreateRow(0)
             For i = 0 To cntCol - 1
-                If Not PubWeb.f_itemExists(rs.fieldName(i), sHiddenFldNames, ",") Then
+                If Not pubfunc.f_itemExists(rs.fieldName(i), sHiddenFldNames, ",") Then
                     cell = newRow.CreateCell(colIndex)
                     cell.SetCellValue(rs.fieldName(i))
                     colIndex = colIndex + 1
@@ -1738,7 +1738,7 @@ Namespace ESWeb10.ESWeb10
                 For i = 0 To cntRow - 1
                     newRow = sheet.CreateRow(i + 1)
                     For j = 0 To cntCol - 1
-                        If Not PubWeb.f_itemExists(rs.fieldName(j), sHiddenFldNames, ",") Then
+                        If Not pubfunc.f_itemExists(rs.fieldName(j), sHiddenFldNames, ",") Then
                             cell = newRow.CreateCell(colIndex)
                             Dim o As Object = CType(rs.fields(j, ""), Object)
                             cell.SetCellValue(o.ToString())
@@ -1861,7 +1861,7 @@ Namespace ESWeb10.ESWeb10
             newRow = sheet.CreateRow(0)
             cntCol = rs.fieldCount '得到列数
             For i = 0 To cntCol - 1
-                If Not PubWeb.f_itemExists(i, hiddenCols, ",") Then
+                If Not pubfunc.f_itemExists(i, hiddenCols, ",") Then
                     cell = newRow.CreateCell(rowIndex)
                     cell.SetCellValue(rs.fieldName(i))
                     rowIndex = rowIndex + 1
@@ -1881,7 +1881,7 @@ Namespace ESWeb10.ESWeb10
                             rcId &= IIf(rcId = "", "", ",") & rs.fields(j, "")
                         End If
 
-                        If Not PubWeb.f_itemExists(j, hiddenCols, ",") Then
+                        If Not pubfunc.f_itemExists(j, hiddenCols, ",") Then
                             cell = newRow.CreateCell(rowIndex)
                             cellValue = CType(rs.fields(j, ""), Object)
                             cell.SetCellValue(CStr(cellValue))
@@ -1909,7 +1909,7 @@ Namespace ESWeb10.ESWeb10
                 newRow = sheet.CreateRow(0)
                 cntCol = rs.fieldCount '得到列数
                 For j = 0 To cntCol - 1
-                    If Not PubWeb.f_itemExists(j, hiddenCols, ",") Then
+                    If Not pubfunc.f_itemExists(j, hiddenCols, ",") Then
                         cell = newRow.CreateCell(rowIndex)
                         cell.SetCellValue(rs.fieldName(j))
                         rowIndex = rowIndex + 1
@@ -1922,7 +1922,7 @@ Namespace ESWeb10.ESWeb10
                     For j = 0 To cntRow - 1
                         newRow = sheet.CreateRow(j + 1)
                         For k = 0 To cntCol - 1
-                            If Not PubWeb.f_itemExists(k, hiddenCols, ",") Then
+                            If Not pubfunc.f_itemExists(k, hiddenCols, ",") Then
                                 cell = newRow.CreateCell(rowIndex)
                                 cellValue = CType(rs.fields(k, ""), Object)
                                 cell.SetCellValue(CStr(cellValue))

@@ -203,7 +203,7 @@ Partial Public Class sysSelectDepts
                     txtDept.Value = node.Text
                 Else
                     node.Checked = True
-                    PubWeb.f_appItemToList(node.Text, txtDept.Value, ",", True)
+                    pubfunc.f_appItemToList(node.Text, txtDept.Value, ",", True)
 
                 End If
 

@@ -7,7 +7,6 @@ Namespace ESWeb10.ESWeb10
 ''' exception carrying the repository's ErrDescription.
 ''' </summary>
 Partial Public Module SimpleQry
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetDeptsById(ByVal conn As CESTypeConnState, ByVal deptIds As String) As ESDepts
         Dim dpObj As New ESDeptRepo
         Dim dps As ESDepts
@@ -21,8 +20,6 @@ Partial Public Module SimpleQry
         End If
         Return dps
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetUsers(ByVal conn As CESTypeConnState, Optional ByVal roleName As String = "", Optional ByVal roleId As Integer = 0, Optional ByVal uType As Integer = -1, Optional ByVal deptIds As String = "", Optional ByVal withSubDept As Boolean = False, Optional ByVal inUserIds As String = "", Optional ByVal validOnly As Boolean = False, Optional ByVal mgrId As Integer = 0) As ESUsers
         Dim obj As New ESUserRepo
         Dim lst As ESUsers
@@ -34,8 +31,6 @@ Partial Public Module SimpleQry
         End If
         GetUsers = lst
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRoles(ByVal conn As CESTypeConnState, ByVal roleIds As String) As ESRoles
         Dim obj As New ESRoleRepo
         Dim lst As ESRoles
@@ -46,8 +41,6 @@ Partial Public Module SimpleQry
         End If
         Return lst
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRuleQrys(ByVal filter As CESType_FilterRule, Optional ByVal fromLocalDB As Boolean = False, Optional ByVal conn As CESTypeConnState = Nothing, Optional ByVal localDbKey As String = "") As cRuleQrys
         Dim obj As New cRuleQryRepo
         Dim dt As cRuleQrys
@@ -65,8 +58,6 @@ Partial Public Module SimpleQry
         End If
         Return dt
     End Function
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRuleInsDetails(ByVal filter As CESType_FilterRule, ByVal conn As CESTypeConnState) As cRuleInsDetails
         Dim obj As New cRuleInsDetailRepo
         Dim dt As cRuleInsDetails
@@ -78,13 +69,11 @@ Partial Public Module SimpleQry
         End If
         Return dt
     End Function
-#End If
 
     ''' <summary>
     ''' Unlike the other loaders, neither the query lookup nor the data fetch is checked for
     ''' Nothing. The recordset goes back exactly as GetData gives it.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetQrySubTabData(conn As connInfo, qryId As Integer, dtId As Integer, dataFilter As String) As CLDBCommon.IESRecordset
         Dim qryObj As ESQryRepo
         Dim q As cESQry
@@ -99,12 +88,10 @@ Partial Public Module SimpleQry
         '没有数据不算错误.
         Return recOut
     End Function
-#End If
 
     ''' <summary>
     ''' This calls GetList, where the other rule loaders call GetAll.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRulesMail(ByVal filter As CESType_FilterRule, ByVal conn As CESTypeConnState) As cRuleInsDTs
         Dim obj As New cRuleInsDTRepo
         Dim dt As cRuleInsDTs
@@ -116,6 +103,5 @@ Partial Public Module SimpleQry
         End If
         Return dt
     End Function
-#End If
 End Module
 End Namespace

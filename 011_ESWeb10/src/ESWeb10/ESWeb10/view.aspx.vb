@@ -437,11 +437,11 @@ Namespace ESWeb10.ESWeb10
             sFldLink = ""
             For Each fld As cESQryFld In (tab.Flds)
                 If fld.BaseType = CESEnum_BaseType.ESP_PICTURE Then
-                    PubWeb.f_appItemToList(fld.FldName, sPicFlds, ",", True)
+                    pubfunc.f_appItemToList(fld.FldName, sPicFlds, ",", True)
                 ElseIf fld.BaseType = CESEnum_BaseType.ESP_FILE Then
-                    PubWeb.f_appItemToList(fld.FldName, sLinkFlds, ",", True)
+                    pubfunc.f_appItemToList(fld.FldName, sLinkFlds, ",", True)
                 ElseIf fld.LinkType <> Enum_LinkType.NotLink AndAlso fld.BaseType <> CESEnum_BaseType.ESP_FILE AndAlso fld.BaseType <> CESEnum_BaseType.ESP_PICTURE Then  ' 2016060
-                    PubWeb.f_appItemToList(fld.FldName, sFldLink, ",", True)
+                    pubfunc.f_appItemToList(fld.FldName, sFldLink, ",", True)
                 End If
             Next
 
@@ -493,14 +493,14 @@ Namespace ESWeb10.ESWeb10
                         Else
                             dr(i) = rs.get_fields(i).ToString
 
-                            If Not String.IsNullOrEmpty(picCols) AndAlso PubWeb.f_itemExists(CStr(i + 1), picCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
+                            If Not String.IsNullOrEmpty(picCols) AndAlso pubfunc.f_itemExists(CStr(i + 1), picCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
 
                                 ' The key is "DtId-row-column", with the row 0-based within this
                                 ' result and the column 1-based, e.g. "15-0-3". grid_itemDataBound
                                 ' rebuilds the same key from the item index and cell index.
                                 m_arrPicN.Add(tab.DtId & "-" & iIndex & "-" & (i + 1), rs.get_fields(i).ToString)
                             End If
-                            If Not String.IsNullOrEmpty(linkCols) AndAlso PubWeb.f_itemExists(CStr(i + 1), linkCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
+                            If Not String.IsNullOrEmpty(linkCols) AndAlso pubfunc.f_itemExists(CStr(i + 1), linkCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
 
                                 m_arrLinkN.Add(tab.DtId & "-" & iIndex & "-" & (i + 1), rs.get_fields(i).ToString)
 
@@ -652,12 +652,12 @@ Namespace ESWeb10.ESWeb10
                         End If
 
 
-                        If Not String.IsNullOrEmpty(picCols1) AndAlso PubWeb.f_itemExists(CStr(i + 1), picCols1, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
+                        If Not String.IsNullOrEmpty(picCols1) AndAlso pubfunc.f_itemExists(CStr(i + 1), picCols1, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
                             ' Row keys restart at 0 for each fetched page, matching
                             ' e.Item.ItemIndex in grid_itemDataBound.
                             m_arrPicN.Add(g.ID.Substring(6) & "-" & iIndex & "-" & (i + 1), rs.get_fields(i))
                         End If
-                        If Not String.IsNullOrEmpty(linkCols) AndAlso PubWeb.f_itemExists(CStr(i + 1), linkCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
+                        If Not String.IsNullOrEmpty(linkCols) AndAlso pubfunc.f_itemExists(CStr(i + 1), linkCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
                             m_arrLinkN.Add(g.ID.Substring(6) & "-" & iIndex & "-" & (i + 1), rs.get_fields(i))
                             Dim iTmp As Integer = i + 1
                             iLinkIdx = PubWeb.f_itemExistsIndex(iTmp.ToString(), linkCols, ",")

@@ -93,7 +93,6 @@ Partial Public Class BaseBook
     '　功能:  删除行列, insert flag:[C|R]
     '　返回:
     '==========================================================================
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub delRC(ByVal insertFlag As String, _
                         ByRef delNum As Integer, _
                 Optional ByRef baseRc As Integer = 0, _
@@ -247,7 +246,6 @@ Partial Public Class BaseBook
             End If
         End Try
     End Sub
-#End If
 
 
 

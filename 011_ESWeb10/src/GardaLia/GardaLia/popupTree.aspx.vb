@@ -257,9 +257,9 @@ Public Class popupTree
         Dim v1 As String = oNodeV.v.Trim.Replace(vbCr, "").Replace(vbLf, "")
         Dim node As New TreeNode
         If m_iRetKeyOrVal = 1 Then
-            bSelected = PubWeb.f_itemExists(oNodeV.k, msValue, m_sSplitChar)
+            bSelected = pubfunc.f_itemExists(oNodeV.k, msValue, m_sSplitChar)
         Else
-            bSelected = PubWeb.f_itemExists(v1, msValue, m_sSplitChar)
+            bSelected = pubfunc.f_itemExists(v1, msValue, m_sSplitChar)
         End If
         With node
             .Text = v1

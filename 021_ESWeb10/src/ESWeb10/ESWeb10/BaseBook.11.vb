@@ -13,6 +13,7 @@ Partial Public Class BaseBook
     ''' returns an empty string when moTpRoot is Nothing. Empty required cells are added to errSpec
     ''' when needChkNull is set, and hasError and errSheetNo then point at the first such sheet.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function makeRcXml(Optional ByVal moTpRootOld As System.Xml.XmlElement = Nothing, Optional ByVal topTagIsRc As Boolean = True, Optional ByVal needChkNull As Boolean = False, Optional ByVal needChkDataType As Boolean = False, Optional ByRef hasError As Boolean = False, Optional ByRef errSheetNo As Integer = -1, Optional ByRef errSpec As ArrayList = Nothing, Optional ByRef useForPrint As Boolean = False, Optional ByRef sh As Integer = -1, Optional ByVal mRm As System.Resources.ResourceManager = Nothing) As String
         If (moTpRoot Is Nothing) Then
             Return String.Empty
@@ -548,6 +549,7 @@ Partial Public Class BaseBook
         End If
         Return Rc.OuterXml
     End Function
+#End If
 
 End Class
 End Namespace

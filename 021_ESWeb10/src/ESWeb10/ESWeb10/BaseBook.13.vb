@@ -108,6 +108,7 @@ Namespace ESWeb10.ESWeb10
         ''' <remarks>使用f操作添加一行或一列时(合并工作簿调用该程序时),可能涉及到引用区域的扩大,工作表中的计算公式和图表对此非常敏感. 
         ''' 如果不是刷新,再次调用calnew时需要刷新所有 计算公式.(必须大范围调用)</remarks>
         ''' <param name="onlyCalBlank">Table的代码已经扩大了引用区域,所以判断时只用计算空行，而不用判断整表</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub GetNeedCalOnRCNode(ByVal oRcNode As XmlElement, Optional ByVal onlyCalBlank As Boolean = True)
 
 
@@ -162,6 +163,7 @@ Namespace ESWeb10.ESWeb10
             End With
 
         End Sub
+#End If
 
 
         ''' <summary>
@@ -236,6 +238,7 @@ Namespace ESWeb10.ESWeb10
 
 #End Region
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub CalFormulas()
             ' With no collected cells the calculator is not called, and mhResult is unchanged.
             If mhFormulaCells.Count = 0 Then Exit Sub
@@ -244,12 +247,14 @@ Namespace ESWeb10.ESWeb10
             ' cells.
             mhFormulaCells.Clear()
         End Sub
+#End If
 
         ''' <summary>
         ''' 在保存之前,根据FormulaExt 中的自动编码规则，创建Id, 然后计算有关的计算公式和规则
         ''' </summary>
         ''' <param name="resArrV"></param>
         ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub CalFormulasOnAutoIdsBeforeSave(ByRef resArrV As System.Collections.ArrayList)
             ' Read-only books never get automatic IDs, and resArrV is left untouched.
             If BookProp.IsReadOnly Then Exit Sub
@@ -295,8 +300,10 @@ Namespace ESWeb10.ESWeb10
             ' calculated.
             resArrV = Me.ArrVResult
         End Sub
+#End If
 
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub ApplyRulesOnAutoIdsBeforeSave()
             If BookProp.IsReadOnly Then Exit Sub
             InitExtData()
@@ -327,6 +334,7 @@ Namespace ESWeb10.ESWeb10
             '设置Cell值,并且计算有关规则
             Me.smartParseAndSetCellValue(sCreatedAutoIds, False, True, True, False, False)
         End Sub
+#End If
 
 
         Private Sub LoadTables()

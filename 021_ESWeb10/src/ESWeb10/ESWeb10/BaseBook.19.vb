@@ -97,13 +97,11 @@ Namespace ESWeb10.ESWeb10
             End If
         End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Structure ErrInfo
             Dim Number As Integer
             Dim Description As String
             Dim Source As String
         End Structure
-#End If
 
     End Class
 

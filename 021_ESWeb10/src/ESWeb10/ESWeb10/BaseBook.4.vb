@@ -344,6 +344,7 @@ Partial Public Class BaseBook
     ''' Only queues a sign record, keyed "k" plus the field id, with changed set. The record is
     ''' written to the database by SaveSign.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function SetSignContent(ByVal fId As Integer, ByVal rttId As Integer, ByVal SignId As Integer) As Boolean
         Dim esm As New cESM
         Me.xl_2_localDb("", False, Nothing)
@@ -360,10 +361,12 @@ Partial Public Class BaseBook
         geUSGJl3Wj.Add("k" & signInfo.RtfId.ToString, signInfo, 0)
         Return True
     End Function
+#End If
 
     ''' <summary>
     ''' The first table holding the field wins. If no table holds it, rttId is left unchanged.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetRttId(ByVal rtfId As Integer, ByRef rttId As Integer)
         Dim tbl As ESRtTable
         Dim rtFld As ESRtField
@@ -377,7 +380,9 @@ Partial Public Class BaseBook
         Next
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function SaveSign() As Boolean
         ' With no sign records, nothing is saved and the result is True.
         If geUSGJl3Wj Is Nothing = False AndAlso geUSGJl3Wj.Count > 0 Then
@@ -413,6 +418,7 @@ Partial Public Class BaseBook
 
         Return True
     End Function
+#End If
 
 End Class
 End Namespace

@@ -319,6 +319,7 @@ Partial Public Class BaseBook
         End With
     End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub expandForm(ByVal insertFlag As String, ByVal insertRowNum As Integer, ByVal CopyFromRc As Integer, ByVal tNode As System.Xml.XmlElement, Optional ByVal insertBlankRow As Boolean = True, Optional ByVal CallOnOpenCase As Boolean = False)
         eZcSRqCkxX = True
         Dim bSameRc As Boolean, bMerged As Boolean
@@ -388,6 +389,7 @@ Partial Public Class BaseBook
             HY5lQ0ulgl(True, insertFlag, CInt(IIf(CopyFromRc < nMaxRc, CopyFromRc + 1, CopyFromRc)), CInt(IIf(CopyFromRc < nMaxRc, insertRowNum, insertRowNum + 1)), nSheet + 1)
         End If
     End Sub
+#End If
 
     Private Function SetMergeFields(ByVal sFlds As String, ByVal bMerge As Boolean) As Boolean
         Dim arrFlds() As String

@@ -30,7 +30,7 @@ Partial Public Class BaseBook
                         If o = False Then
                             '当不是上级同步时
                             If y.Name = CStr("Appliciary") Then
-                                PubWeb.f_appItemToList(y.GetAttribute(CStr("ParentListID")), r, CStr(""), True)
+                                pubfunc.f_appItemToList(y.GetAttribute(CStr("ParentListID")), r, CStr(""), True)
                                 z = y.ChildNodes
                             ElseIf y.Name = CStr("AppliciaryMobile") Then
                                 '改为本级起始值

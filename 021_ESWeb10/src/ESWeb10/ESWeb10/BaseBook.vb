@@ -7,138 +7,66 @@ Imports ESEnumGlobal
 
 Namespace ESWeb10.ESWeb10
  Partial Public Class BaseBook
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moDebug As New ESDebug
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moFormat As ESFormat
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moIfFormat As ESFormat
-#End If
 
     Private m_oBookProp As BookProp
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As New ArrayList
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTpRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTpRootOld As XmlElement '所有类型为3，4的表
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moBkRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moFsRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moCsRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moChartsRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moCssNode As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moStsRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moFcsAllRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moPicRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moLinkRoot As XmlElement
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moIfStsRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moDvsAllRoot As XmlElement
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moOptions As XmlElement
-#End If
 
     '获取所有锁定项信息
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moLockAreaRoot As XmlElement
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moRulesInputsRoot As XmlElement
-#End If
 
     '需要计算的公式单元格，键为单元格地址，值为单元格所在在moArrV中的位置
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhFormulaCells As New Dictionary(Of String, Integer)
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhResult As Hashtable
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moCalculator As ESCalculator
-#End If
     '打印设置信息
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public msPrintProp As String = ""
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public msLockArea As String '锁定行列信息
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oRuleAgent As cRuleAgent
-#End If
     '公式单元格地址
     Private m_hFormulaAddrs As New Dictionary(Of String, String)
     '隐藏行集合
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oRowsHidden As New ArrayList
-#End If
 
     '所有非标准行行号的集合
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oRowsNotstd As New ArrayList
-#End If
     '所有标准行的集合
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oRowsStd As New List(Of Integer)
-#End If
 
     '隐藏列集合
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_oColsHidden As New ArrayList
-#End If
 
     '存放前台rptData中，有权限的字段,使用分号分隔
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public m_sFldsHasAuth As String = Nothing
-#End If
 
     Private m_oErr As ErrInfo
     Private m_oConn As connInfo
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oDba As IDBAccessor
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oPushResult As IPushResult
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_bNoFormatConditions As Boolean = False
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oSignRcs As ESSignRcInfos
-#End If
 
     Public Sub New(ByRef conn As connInfo, ByRef bookData As BookData, _
                    Optional ByVal pCacheCellsChanged As Boolean = False, Optional ByVal pushResult As IPushResult = Nothing, _
@@ -160,9 +88,7 @@ Namespace ESWeb10.ESWeb10
         InitAfterLoad()
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_bExpended As Boolean = False
-#End If
     Public Property Expended() As Boolean
         Get
             Return m_bExpended
@@ -222,12 +148,8 @@ Namespace ESWeb10.ESWeb10
             End If
         End If
     End Sub
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oRuleQrys As cRuleQrys
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oRuleInsDetails As cRuleInsDetails
-#End If
     Public ReadOnly Property RuleInsDetails() As cRuleInsDetails
         Get
             Return m_oRuleInsDetails

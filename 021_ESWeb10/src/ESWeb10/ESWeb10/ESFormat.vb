@@ -17,9 +17,20 @@ Namespace ESWeb10.ESWeb10
         Sub New()
             m_sb = New StringBuilder
         End Sub
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Clear()
             m_sb = New StringBuilder
         End Sub
+#End If
+#End If
+#End If
+#End If
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Append(ByVal s As String, Optional ByVal isEnd As Boolean = false, Optional ByVal NewLine As Boolean = True)
             m_sb.Append(s)
             ' Milliseconds are padded to three digits, so 7 ms gives "007". The line ends with s
@@ -34,9 +45,12 @@ Namespace ESWeb10.ESWeb10
                 m_sb.Append(vbNewLine)
             End If
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function Message() As String
             Message = m_sb.ToString
         End Function
+#End If
     End Class
 
     Partial Public Class ESFormat
@@ -46,6 +60,7 @@ Namespace ESWeb10.ESWeb10
         ''' Each child element may list several ids separated by commas. Every id maps to that
         ''' element. A later element naming the same id replaces the earlier one.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal stsRoot As XmlElement)
             m_htFmt = New Hashtable
             m_htFmt.Clear()
@@ -73,11 +88,10 @@ Namespace ESWeb10.ESWeb10
                 Next
             End If
         End Sub
+#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal sFldId As String, ByRef sV As String, ByRef sTxt As String)
         End Sub
-#End If
 
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal tpRoot As XmlElement, ByVal sh As Integer, ByVal r As Long, ByVal c As Long, ByRef sV As String, ByRef sTxt As String)

@@ -388,8 +388,8 @@ Public Class EsFuncBook
                     If IsDBNull(strT) OrElse IsNothing(strT) Then
                         strT = ""
                     End If
-                    If Not PubWeb.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
-                        PubWeb.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
+                    If Not pubfunc.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
+                        pubfunc.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
                     End If
                     thisDLO.v.Add(strT)
                 Next
@@ -661,7 +661,7 @@ Public Class EsFuncBook
                 arr_task_list.Add(selectedUsers)
                 ' Each task entry is the node id and paraKind joined by a separator.
                 Dim ls_taskInfo As String = iNodeId & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67714) & sParaKind
-                PubWeb.f_appItemToList(ls_taskInfo, ls_tasksInfo, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67720), True)
+                pubfunc.f_appItemToList(ls_taskInfo, ls_tasksInfo, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67720), True)
             Next lIx
             session(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67726)) = arr_task_list
             oRes.tasksInfo = ls_tasksInfo
@@ -787,12 +787,12 @@ lblEnd:
                             esDept.Name = esDept.Name.Replace(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68048), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68054)).Replace(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68060), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68066))
                         End If
                         strT = esDept.Id.ToString + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68072) + esDept.Name + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68078) + esDept.SuperId.ToString
-                        PubWeb.f_appItemToList(strT, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68084), True)
+                        pubfunc.f_appItemToList(strT, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68084), True)
 
                     Next
 
                     sJStr = oneUser.Id.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68090) & oneUser.Name
-                    PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68096), True)
+                    pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68096), True)
                 Next
 
             Else
@@ -810,11 +810,11 @@ lblEnd:
                             Continue For
                         End If
                         sJStr = thisRole.RoleId.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68120) & thisRole.RoleName
-                        PubWeb.f_appItemToList(sJStr, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68126), True)
+                        pubfunc.f_appItemToList(sJStr, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68126), True)
                     Next
 
                     sJStr = oneUser.Id.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68132) & oneUser.Name
-                    PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68138), True)
+                    pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68138), True)
                 Next
             End If
 
@@ -827,7 +827,7 @@ lblEnd:
                     ' A user matches when its wrapped DeptId occurs in the wrapped cls text.
                     If InStr(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68144) & cls & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68150), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68156) & oneUser.DeptId & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68162)) > 0 Then
                         sJStr = oneUser.Id.ToString() & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68168) & oneUser.Name
-                        PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68174), True)
+                        pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68174), True)
                     End If
                 Next
             Else
@@ -841,7 +841,7 @@ lblEnd:
                         oneUser = thisUsers.Item(counts)
                         If InStr(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68180) & oneUser.RoleNames & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68186), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68192) & oneRole.Name & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68198)) > 0 Then
                             sJStr = oneUser.Id.ToString() & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68204) & oneUser.Name
-                            PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68210), True)
+                            pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68210), True)
                         End If
                     Next counts
                 Next k
@@ -905,7 +905,7 @@ lblEnd:
                 Else
                     ' Fields without their own message are collected and reported in one message
                     ' at the end.
-                    PubWeb.f_appItemToList(thisFld.Title, nErrFld, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68300), True)
+                    pubfunc.f_appItemToList(thisFld.Title, nErrFld, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68300), True)
                 End If
 
             End If
@@ -956,7 +956,7 @@ lblEnd:
         Dim i As Integer
         For i = 0 To rules.Count - 1
             thisRule = rules.Item(i)
-            PubWeb.f_appItemToList(thisRule.RuleId, ruleIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68328), True)
+            pubfunc.f_appItemToList(thisRule.RuleId, ruleIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68328), True)
         Next i
         If String.IsNullOrEmpty(ruleIds) Then Return True
 
@@ -1825,7 +1825,7 @@ lblEnd:
         ' When the book is not left open, the current work item is added to repWiIds and a message
         ' is sent for all of them.
         If Not bLeaveBook Then
-            PubWeb.f_appItemToList(bp.WiId, repWiIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69230), True)
+            pubfunc.f_appItemToList(bp.WiId, repWiIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69230), True)
             Dim imMsg As New ImMsg
             imMsg.SendWiMsg2ESServer(conn, repWiIds)
         End If

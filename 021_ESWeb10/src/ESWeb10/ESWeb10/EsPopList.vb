@@ -56,6 +56,7 @@ Partial Public Class EsPopList
 	Private m_fldId As Integer
 
 	Private m_extFilter As String = "" '过滤列表的过滤条件，从InitForCase方法获得，只服务于条件类型的列表行分类要求！！
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Public Sub New(ByVal conn As connInfo, ByVal hasKK As Boolean, ByVal paraThisBook As BookProp)
 		m_conn = conn
 		m_thisBook = paraThisBook
@@ -64,15 +65,21 @@ Partial Public Class EsPopList
 		m_stdListRepo.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
 		m_stdTreeRepo.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
 	End Sub
+#End If
 	'为列表事件的处理构建相关参数，这些参数是一次性赋予的
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub SetTpXml(ByVal tpXml As Byte())
 		Dim sTpXml As String = PubWeb.Decrypt(tpXml, PubWeb.esSec_op.Tpxml)
 		m_tpDoc.LoadXml(sTpXml)
 		m_tpRoot = m_tpDoc.DocumentElement
 	End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
 		m_tpRoot = xml
 	End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub InitForCase(ByVal arrV As ArrayList, ByVal r As Integer, ByVal c As Integer, ByVal filter As String)
 		' Without KK the call is ignored, so earlier row, column and filter values stay.
 		If m_hasKK = False Then Exit Sub
@@ -85,7 +92,9 @@ Partial Public Class EsPopList
 			m_extFilter = filter
 		End If
 	End Sub
+#End If
 	'根据目标单元格的字段Id和位移的参数，初始化相关引用参数
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub InitFldWithId(ByVal tabs As ESRtTables, ByVal tId As Integer, ByVal fId As Integer, ByVal pos As Integer, ByVal xlTabs As xlTables)
 		m_rtTables = tabs
 		m_rtTable = m_rtTables("t" & tId)
@@ -107,6 +116,7 @@ Partial Public Class EsPopList
 			m_col += pos
 		End If
 	End Sub
+#End If
 	''' <summary>
 	''' Once loaded, m_stdList is kept, so a later m_stdName does not reload it.
 	''' </summary>
@@ -196,7 +206,7 @@ Partial Public Class EsPopList
 			fDict.Add(listFld.FldId.ToString, ptr)
 
 			If listFld.BaseType = 6 Then
-				PubWeb.f_appItemToList(CStr(ptr + 1), fnFlds, "*", True) '见f_Sqlselect的注释
+				pubfunc.f_appItemToList(CStr(ptr + 1), fnFlds, "*", True) '见f_Sqlselect的注释
 			End If
 			listFld = Nothing
 		Next
@@ -220,7 +230,7 @@ Partial Public Class EsPopList
 				Continue For
 			End If
 
-			PubWeb.f_appItemToList(retFldId, m_retFlds, "*", True)
+			pubfunc.f_appItemToList(retFldId, m_retFlds, "*", True)
 
 			skl = New Hashtable
 			skl.Add("fIdx", fDict(item.ToString))
@@ -559,8 +569,8 @@ Partial Public Class EsPopList
 			' hiddenIdx gets zero-based column positions, matched by field name, appended to
 			' whatever the caller passed in.
 			For i = 0 To rsList.fieldCount - 1
-				If PubWeb.f_itemExists(rsList.fieldName(i), hiddenFlds) = True Then
-					PubWeb.f_appItemToList(CStr(i), hiddenIdx, "*", True)
+				If pubfunc.f_itemExists(rsList.fieldName(i), hiddenFlds) = True Then
+					pubfunc.f_appItemToList(CStr(i), hiddenIdx, "*", True)
 				End If
 			Next
 			If m_stdListRepo.ErrNumber <> 0 Then
@@ -652,6 +662,7 @@ Partial Public Class EsPopList
 	''' <summary>
 	''' Returns the hidden field names. Any exception returns the names collected so far.
 	''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Public Function GetHiddenFlds() As String
 		Dim i As Integer
 		Dim s As String = ""
@@ -671,7 +682,7 @@ Partial Public Class EsPopList
 			For i = 0 To m_stdList.CountListFld - 1
 				fld = m_stdList.ListFld(i)
 				If fld.Hidden = True Then
-					PubWeb.f_appItemToList(fld.FldName, s)
+					pubfunc.f_appItemToList(fld.FldName, s)
 				End If
 			Next
 		Catch ex As Exception
@@ -680,6 +691,7 @@ Partial Public Class EsPopList
 
 		Return s
 	End Function
+#End If
 	'将结合了列表表达式、标准过滤和客户端临时过滤的条件公式信息转换为结构化的数据结构，准备生成sql语句
 	Private Sub BuildFilterCond(ByVal strFilter As String)
 		Dim arrI() As String
@@ -773,9 +785,9 @@ BuildCond:
 			If strFilterV = m_grpData(2, ptr) Then
 				children.Add(m_grpData(0, ptr))
 				If byCode = True Then
-					PubWeb.f_appItemToList(CStr(m_grpData(1, ptr)), sStr)
+					pubfunc.f_appItemToList(CStr(m_grpData(1, ptr)), sStr)
 				Else
-					PubWeb.f_appItemToList(CStr(m_grpData(0, ptr)), sStr)
+					pubfunc.f_appItemToList(CStr(m_grpData(0, ptr)), sStr)
 				End If
 			End If
 		Next

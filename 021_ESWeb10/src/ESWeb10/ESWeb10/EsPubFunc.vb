@@ -1,6 +1,7 @@
 Namespace ESWeb10.ESWeb10
 Partial Public Class EsPubFunc
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function F_NumToDate(x As Object, Optional fmt As Integer = 0, Optional timeFmt As CESEnum_TimeFmt = 0) As String
         If IsNumeric(x) = False Then
             Return ""
@@ -60,7 +61,9 @@ Partial Public Class EsPubFunc
 
         F_NumToDate = noStr
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function clearDblMarks(result As String, Optional useBy As String = "") As String
 
         result = Trim(result)
@@ -77,7 +80,9 @@ Partial Public Class EsPubFunc
         End If
         Return result
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetFilter(txtSearchText As String) As String
         Dim txtSearchText1 As String = Trim(txtSearchText)
         If txtSearchText1.Length > 0 Then
@@ -88,5 +93,6 @@ Partial Public Class EsPubFunc
         End If
         Return txtSearchText1
     End Function
+#End If
 End Class
 End Namespace

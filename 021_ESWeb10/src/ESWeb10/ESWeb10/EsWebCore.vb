@@ -20,6 +20,7 @@ Partial Public Class EsWebCore
     ''' Returns "" when the key under HKLM is missing or reading throws. The key is opened
     ''' read-only.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetReg(ByVal name As String) As String
         Dim regValue As String = ""
         Try
@@ -35,6 +36,7 @@ Partial Public Class EsWebCore
         End Try
         Return regValue
     End Function
+#End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function Login(ByRef thisConn As connInfo, ByVal session As System.Web.SessionState.HttpSessionState, _
                                     ByVal httpServer As HttpServerUtility, _
@@ -112,6 +114,7 @@ Partial Public Class EsWebCore
     End Function
 #End If
     '登录成功后的初始化
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub AfterLogin(ByRef thisConn As connInfo, ByVal addLog As Boolean, _
         ByVal session As System.Web.SessionState.HttpSessionState, Optional ByVal path As String = "", Optional ByVal getLoginOtherInfo As Boolean = True)
 
@@ -177,7 +180,9 @@ Partial Public Class EsWebCore
         ' initialising, apart from the feature check above.
         session(cstSessionName_esP) = thisConn
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub logout(ByVal session As System.Web.SessionState.HttpSessionState)
         ' With no connection in session there is nothing to sign out.
         If session(cstSessionName_esP) Is Nothing Then Exit Sub
@@ -220,11 +225,13 @@ Partial Public Class EsWebCore
         ' Reached even after a swallowed error, so the connection entry is cleared.
         session(cstSessionName_esP) = Nothing
     End Sub
+#End If
 
     '签入操作：1)上次登记了checkout的，要自动checkin 2)清除该pp的当前状态
     ''' <summary>
     ''' 签入
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInBook(ByRef thisConn As connInfo, ByRef thisBook As BookProp, Optional ByVal removeBookFromSession As Boolean = True)
 
         '如果 thisBook 有checkout的工作记录，自动checkin
@@ -281,6 +288,7 @@ Partial Public Class EsWebCore
             thisConn.localDba.CommitTrans()
         End Try
     End Sub
+#End If
 
     Private Shared Sub ClearFieldLocks(ByVal lockNames As String, ByVal kk As String, ByRef dba As IDBAccessor)
         If Len(lockNames) = 0 Then Exit Sub
@@ -297,6 +305,7 @@ Partial Public Class EsWebCore
         Next
     End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub TerminateSession(ByRef thisConn As connInfo)
         If thisConn.m_stateForEsCore3.loginInfo.sesId Is Nothing Then Exit Sub
         Try
@@ -316,9 +325,21 @@ Partial Public Class EsWebCore
         ' Runs even when ending the session failed, because errors above are swallowed.
         System.GC.Collect()
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SaveBookToSession(ByRef page As Page, ByRef paraBaseBook As BaseBook)
         Call SaveBookToSession(page.Session, paraBaseBook)
     End Sub
+#End If
+#End If
+#End If
+#End If
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SaveBookToSession(ByRef session As System.Web.SessionState.HttpSessionState, ByRef moBaseBook As BaseBook)
         Dim hBookData As Hashtable = CType(session(cstSessionName_esBookHash), Hashtable)
 
@@ -344,9 +365,11 @@ Partial Public Class EsWebCore
 
 
     End Sub
+#End If
     ''' <summary>
     ''' 根据stdId设置stdInfo
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESRtFldStd
         Dim rtSt As ESRtFldStd
         If stdType = CESEnum_StdType.eESStdId Then
@@ -358,9 +381,11 @@ Partial Public Class EsWebCore
         End If
         Return rtSt
     End Function
+#End If
     ''' <summary>
     ''' 根据stdId设置stdInfo
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SetFldStdInfoOnDynamic(ByVal f As xlField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType)
         Dim rtSt As ESRtFldStd
         Dim i As Integer
@@ -394,16 +419,28 @@ KeepSt:
             f.ListFill = .ListFill
         End With
     End Sub
+#End If
     ''' <summary>
     ''' 签入所有更新过程中解决的表单
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInAtLeave(ByVal page As Page, ByVal bookKey As String, Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False)
         checkInAtLeave(page.Session, bookKey, removeBookDataFromSession, isLastKK)
     End Sub
+#End If
+#End If
+#End If
+#End If
+#End If
 
     ''' <summary>
     ''' 签入所有更新过程中解决的表单
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInAtLeave(ByVal session As System.Web.SessionState.HttpSessionState, ByVal bookKey As String, Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False)
         '1.有连接
         If session(cstSessionName_esP) Is Nothing Then Exit Sub
@@ -426,10 +463,22 @@ KeepSt:
         End If
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub DoRemoveBookDataFromSession(ByVal page As Page, ByRef hBookDatas As Hashtable, ByVal bookKey As String)
         DoRemoveBookDataFromSession(page.Session, hBookDatas, bookKey)
     End Sub
+#End If
+#End If
+#End If
+#End If
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub DoRemoveBookDataFromSession(ByVal session As System.Web.SessionState.HttpSessionState, ByRef hBookDatas As Hashtable, ByVal bookKey As String)
         hBookDatas.Remove(bookKey)
         ' When the table becomes empty, the session entry is not rewritten and keeps the object it
@@ -439,6 +488,8 @@ KeepSt:
         Exit Sub
 KeepHash:
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function DealWis(ByVal thisConn As connInfo, ByVal wiIds As String, ByVal data As String, ByVal rtId As String, ByVal rcIds As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
         Dim thisWis As cESM = New cESM
         Try
@@ -469,6 +520,8 @@ KeepHash:
         End Try
         Return True
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function BackWis(ByVal thisConn As connInfo, ByVal wiIds As String, ByVal data As String, ByVal rtId As String, ByVal rcIds As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
         Dim thisWis As cESM = New cESM
         Try
@@ -496,21 +549,27 @@ KeepHash:
         End Try
         Return True
     End Function
+#End If
     ''' <summary>
     ''' No error handling here, so connection or check-out exceptions reach the caller.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function BatchCheckout(ByVal thisConn As connInfo, ByRef rcIds As String, ByRef wiIds As String) As Boolean
         Dim thisWis As cESM = New cESM
         thisWis.Connect(thisConn.m_stateForEsCore3)
         Return thisWis.CheckOut(rcIds, wiIds)
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function BatchCheckIn(ByVal thisConn As connInfo, ByVal rcIds As String, ByVal wiIds As String) As Boolean
         Dim thisWis As cESM = New cESM
         thisWis.Connect(thisConn.m_stateForEsCore3, "", "")
         ' Uses the same check-in flags as checkInBook.
         Return thisWis.CheckIn(rcIds, wiIds, False, True)
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetDropdown(ByVal thisConn As connInfo, ByVal stdId As Integer) As ArrayList
         Dim values As ArrayList = New ArrayList
         Dim stddd As ESCal.ESStdDropdown = New ESCal.ESStdDropdown
@@ -528,10 +587,12 @@ KeepHash:
         End While
         Return values
     End Function
+#End If
 
     ''' <summary>
     ''' 删除case
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function DeleteCase(ByVal thisConn As connInfo, ByVal rcId As String, ByVal rtId As String, ByVal mRm As ResourceManager, _
                                       ByRef sDesc As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
         ' The passed resource manager is always replaced, so the caller's value has no effect.
@@ -571,7 +632,9 @@ KeepHash:
         End If
         Return True
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function Undo(ByVal thisConn As connInfo, ByVal wiId As String, ByRef errNum As Integer, ByRef errDesc As String, ByVal rcId As String) As Boolean
         Dim thisWis As cESM = New cESM
         Dim thisRm As ResourceManager = res.ResourceManager
@@ -606,6 +669,7 @@ KeepHash:
         End If
         Return True
     End Function
+#End If
 
 End Class
 End Namespace

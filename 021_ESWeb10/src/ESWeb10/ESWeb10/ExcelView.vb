@@ -8,14 +8,17 @@ Partial Public Class ExcelView
     ''' <summary>
     ''' 获得标准td样式
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function stdType2TdStyle(ByVal stdType As Integer) As editStyle
         Return stdType2TdStyleNew(stdType, Nothing)
     End Function
+#End If
     ''' <summary>
     ''' 根据单元格类型、字段、获得td编辑样式
     ''' </summary>
     ''' <param name="stdType">单元格类型</param>
     ''' <param name="f">如果类型是8，则用到</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function stdType2TdStyleNew(ByVal stdType As Integer, f As ESRtField) As editStyle
         Dim re As editStyle = editStyle.textbox
         re = stdType
@@ -42,6 +45,7 @@ Partial Public Class ExcelView
         End Select
         Return re
     End Function
+#End If
     ''' <summary>
     ''' 实现坐标为r->r+rowspan的图片
     ''' </summary>
@@ -50,6 +54,7 @@ Partial Public Class ExcelView
     ''' <param name="rowsNotstd">非标准行（固定是0-none），其行高</param>
     ''' <param name="stdHeight">标准行高，单位像素</param>
     ''' <param name="td">图片在td中，所以有此参数，有时候不能用td，所以可以为nothing</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function MakeImg(ByRef oCell As Hashtable, ByVal sheetNo As Integer, ByVal r As Long, ByVal c As Long, ByRef arrT As ArrayList, mRm As System.Resources.ResourceManager _
             , rowsHidden As Dictionary(Of Integer, Integer), rowsNotstd As Dictionary(Of Integer, Integer), stdHeight As Double _
             , page As Page, Optional ByRef td As HtmlGenericControl = Nothing, Optional colwidths As ArrayList = Nothing _
@@ -207,12 +212,14 @@ Partial Public Class ExcelView
         imgevent = imgevent & div & """></div>"
         MakeImg = imgevent
     End Function
+#End If
     ''' <summary>
     ''' 单元格有合并行的计算,返回合并后的行高
     ''' </summary>
     ''' <param name="rowsHidden">隐藏行数组，存放隐藏行行号（固定是0-none）</param>
     ''' <param name="rowsNotstd">非标准行（固定是0-none），其行高</param>
     ''' <param name="stdHeight">标准行高，单位像素</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetCellHeightHasRowspan(ByVal r1 As Integer, ByVal r2 As Integer,
                                                 rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), stdHeight As Double)
         Dim r As Integer
@@ -222,6 +229,7 @@ Partial Public Class ExcelView
         Next
         GetCellHeightHasRowspan = height
     End Function
+#End If
     ''' <summary>
     ''' 获得某行高度
     ''' </summary>
@@ -229,6 +237,7 @@ Partial Public Class ExcelView
     ''' <param name="rowsHidden">隐藏行数组，存放隐藏行行号（固定是0-none）</param>
     ''' <param name="rowsNotstd">非标准行（固定是0-none），其行高</param>
     ''' <param name="stdHeight">标准行高，单位像素</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetRowHeight(ByVal r As Integer,
                                                 rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), stdHeight As Double) As Double
         If rowsHidden.ContainsKey(r) Then
@@ -238,9 +247,11 @@ Partial Public Class ExcelView
             Return If(rowsNotstd.ContainsKey(r), rowsNotstd.Item(r), stdHeight)
         End If
     End Function
+#End If
     ''' <summary>
     ''' 设置超连接的字符串
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function MakeHref(ByRef oCell As Hashtable, page As Page) As String
         Dim sShow As String
         If PubWeb.getProp(oCell, ProNames.kvalue, "") = "" Then Return ""
@@ -270,6 +281,8 @@ Partial Public Class ExcelView
         sHref = sHref & (System.Web.HttpUtility.HtmlEncode(oCell.Item(ProNames.ksTmpValue)) & "</a>")
         MakeHref = sHref
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function MakeHrefForUrl(ByRef oCell As Hashtable, page As Page) As String
         '日志20140915显示附件，附件名称直接显示出
         Dim sShow As String
@@ -293,12 +306,14 @@ Partial Public Class ExcelView
         sHref = sHref & (System.Web.HttpUtility.HtmlEncode(oCell.Item(ProNames.ksTmpValue)) & "</a>")
         Return sHref
     End Function
+#End If
     ''' <summary>
     ''' 根据单元各种属性，产出显示的文本
     ''' </summary>
     ''' <param name="r">行号</param>
     ''' <param name="c">列号</param>
     ''' <param name="kk">结构编号</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function MakeTxt(ByRef oCell As Hashtable _
             , ByVal r As Integer, ByVal c As Integer _
             , ByVal kk As String, isNotStdRow As Boolean _
@@ -338,10 +353,12 @@ Partial Public Class ExcelView
         End If
         Return TmpValue
     End Function
+#End If
 
     ''' <summary>
     ''' 取得一个图片文件复制到本地。如果本地已有，则直接取此文件的完全路径。
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetPicFileToLocal(ByVal sPicNo As String, ByVal thisConn As connInfo, Optional ByRef path As String = "", Optional picOrLink As Integer = 1) As String
         Dim sLocalPicPath As String = ""
         Dim objESM As New cESM
@@ -354,10 +371,12 @@ Partial Public Class ExcelView
         End If
         Return sLocalPicPath
     End Function
+#End If
     ''' <summary>
     ''' 可以复制图片到本地，并把文件全路径放在arraylist中的addinfo的picFullPath中
     ''' </summary>
     ''' <param name="page">page.server.path...要用它</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetPicAfterSelected(ByVal kk As String, ByVal thisConn As connInfo, ByVal page As Page _
         , ByRef arrFill As ArrayList)
         Dim nType As Integer, sMyValue As String = ""
@@ -424,6 +443,7 @@ Partial Public Class ExcelView
             End If
         Next
     End Sub
+#End If
     Private Shared Function MakeIdAttr(ByRef c As Hashtable) As String
         Dim atttr As String, dataFieldId As String
         atttr = ""

@@ -15,6 +15,7 @@ Partial Public Class JsonTools
     ''' <history>
     ''' 2015-04-30 重构
     ''' </history>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function Xml2Json(ByVal node As System.Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
         Dim attrColl As System.Xml.XmlAttributeCollection = node.Attributes
         Dim arrNodeEnum As IEnumerator
@@ -89,7 +90,9 @@ Partial Public Class JsonTools
         sb.Append("}")
         Return sb.ToString()
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function toJson(ByVal arr As Object, Optional ByVal needESC As Boolean = True) As String
         Dim typeName As String = arr.GetType.Name.ToLower
         Dim num As Boolean
@@ -169,6 +172,7 @@ Partial Public Class JsonTools
         End If
         Return sb.ToString
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 将传入的字符串转换成JSON标准格式， 并根据需要加上CDATA标记
@@ -194,6 +198,7 @@ Partial Public Class JsonTools
     ''' [摘  要] 将传入的字符串进行HTML控件中常用的转义， 以转换成JSON标准格式
     ''' </summary>
     ''' <param name="s">[String] 被转换的字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function toJSON_execTranslate(s As String) As String
         ' Backslashes must be doubled first. Otherwise the backslashes added by the later
         ' replacements would be doubled too, and a tab would come out as \\t instead of \t.
@@ -207,11 +212,13 @@ Partial Public Class JsonTools
 
         Return s
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 将JSON格式的数据， 转换成HashTable嵌ArrayList的数据格式
     ''' </summary>
     ''' <param name="source">[String] 被转换的JSON格式的字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function JSONto(ByVal source As String) As Object
         Dim bl_Array As Boolean = False
         Dim bl_Table As Boolean = False
@@ -276,11 +283,13 @@ Partial Public Class JsonTools
 
         Return oTemp
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 将JSON格式的数据再去掉一些特殊的符号和空格等
     ''' </summary>
     ''' <param name="s">[String] 被转换的字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function clearReg(ByVal s As String) As String
         ' CRLF is removed before lone LF. A lone CR is left in place.
         s = s.Replace(ControlChars.CrLf, "")
@@ -291,6 +300,7 @@ Partial Public Class JsonTools
 
         Return s
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 分析JSON的数据， 分解出一个小项， 并将source减去这个小项

@@ -23,7 +23,17 @@ Partial Public Class Rules
     Private mDebug As ESDebug 'For Debug method 
     Private rm As System.Resources.ResourceManager
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private thisBook As BaseBook '一个连接只可能打开一个Book实例
+#End If
+#End If
+#End If
+#End If
+#End If
     Private mTables As xlTables
 
     Private oDB As CLDBCommon.IDBAccessor
@@ -59,13 +69,16 @@ Partial Public Class Rules
     ''' </summary>
     Private Shared _RuleInsDetails As cRuleInsDetails
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New()
         chgRecalcFlds = ""
         chgClearFlds = ""
         chgRelClearFlds = ""
         chgRelClearToFlds = ""
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByVal oBaseBook As BaseBook)
         MyBase.New()
 
@@ -78,12 +91,23 @@ Partial Public Class Rules
 
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
+#End If
+#End If
+#End If
+#End If
+#End If
 
 
 #Region "Private Procedures"
@@ -98,12 +122,14 @@ Partial Public Class Rules
         Me.errDesc = errDesc
     End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Sub SetBaseBook(ByVal oBaseBook As BaseBook)
         Me.thisBook = oBaseBook
         Me.mTables = Me.thisBook.Tables
         Me.mDebug = Me.thisBook.moDebug
         _RuleInsDetails = Me.thisBook.RuleInsDetails
     End Sub
+#End If
 
 #End Region
 
@@ -127,6 +153,7 @@ Partial Public Class Rules
     ''' <param name="c2"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function Rule_Apply(useBy As String, rules As String, inputRoot As System.Xml.XmlElement,
                                thisconn As connInfo, rm As System.Resources.ResourceManager,
                                ByRef oBaseBook As BaseBook, Optional ByRef hasOps As Boolean = False, Optional ByRef expanded As Boolean = False,
@@ -196,6 +223,7 @@ Partial Public Class Rules
         Return True
 
     End Function
+#End If
 
 #Region "Rule Apply Methods"
 
@@ -257,7 +285,7 @@ Partial Public Class Rules
             ' remaining queued rules or the cache, clear and reorder steps after the loop.
             If (oQ.FillManner.IfDelRow And s.RecNum > 2) Then  'Incase after deleting all rows, it tries to delete again...
                 expanded = True
-                If PubWeb.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
+                If pubfunc.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
                     'When the outermost subcall tries to empty a table, the parent rules could also
                     If subCall Then Return True
                 End If
@@ -301,7 +329,7 @@ Partial Public Class Rules
 
             ' Same early return after the fill. The pending trigger fields and reorders of this
             ' call are dropped.
-            If PubWeb.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
+            If pubfunc.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
                 'Return from child subcall, if any rule cleared
                 If expanded Then
                     'When a child subcall tries to empty a table, this rule stops 
@@ -385,6 +413,7 @@ NextRule:
 
     End Function
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ExecURule(ByVal rules As String,
             ByVal ruleNames As String,
             ByVal thisconn As connInfo, ByVal rm As System.Resources.ResourceManager,
@@ -429,7 +458,7 @@ NextRule:
             If rules2.Count <> nameCount Then
                 For i = 0 To nameCount - 1
                     If Not Pubfunc.f_itemExists(rules2(i).RuleName, ruleNames, ESConst.cstMESepa) Then
-                        Call PubWeb.f_appItemToList(strNames(i), nName, ESConst.cstMESepa, True)
+                        Call pubfunc.f_appItemToList(strNames(i), nName, ESConst.cstMESepa, True)
 
                     End If
                 Next
@@ -458,6 +487,7 @@ NextRule:
         Return True
 
     End Function
+#End If
 
     Private Sub UpdateSheetTable(ByRef q As cRuleQry, ByVal b2 As Boolean, ByVal b1 As Boolean, ByVal fillingT As String,
                                   ByRef rowChanged As Dictionary(Of String, Integer), ByVal bEnd1 As Boolean, ByRef rng As xlRng, ByRef y As Integer)
@@ -697,13 +727,13 @@ NextRule:
                     PubWeb.f_mergeSet(autoIdFlds, fld.TriggerAutoId, ESConst.cstMESepa)
                     ' Single-cell tables add their fields but not their table name.
                     If oTab.Style <> CESEnum_TabStyle.simple Then
-                        PubWeb.f_appItemToList(oTab.LocalName, autoIdTabs, ESConst.cstMESepa, True)
+                        pubfunc.f_appItemToList(oTab.LocalName, autoIdTabs, ESConst.cstMESepa, True)
                     End If
                 End If
                 If Not String.IsNullOrEmpty(fld.TriggerEncode) Then
                     PubWeb.f_mergeSet(encodeFlds, fld.TriggerEncode, ESConst.cstMESepa)
                     If oTab.Style <> CESEnum_TabStyle.simple Then
-                        PubWeb.f_appItemToList(oTab.LocalName, encodeTabs, ESConst.cstMESepa, True)
+                        pubfunc.f_appItemToList(oTab.LocalName, encodeTabs, ESConst.cstMESepa, True)
                     End If
                 End If
                 fld = Nothing
@@ -842,7 +872,7 @@ NextRule:
                         If oFld IsNot Nothing Then
                             ' tabFlds(sTab) is a Hashtable item passed ByRef, so VB writes the
                             ' extended list back into the Hashtable.
-                            PubWeb.f_appItemToList(fldName, tabFlds(sTab), ESConst.cstMESepa, True)
+                            pubfunc.f_appItemToList(fldName, tabFlds(sTab), ESConst.cstMESepa, True)
                         End If
                     End If
                 Next
@@ -861,7 +891,7 @@ NextRule:
                 flds = ""
                 For Each oChild As XmlElement In oNode.ChildNodes
                     If CDbl(oChild.GetAttribute("sel")) > 0 Then
-                        PubWeb.f_appItemToList("f" & oChild.GetAttribute("fld"), flds, ESConst.cstMESepa, True)
+                        pubfunc.f_appItemToList("f" & oChild.GetAttribute("fld"), flds, ESConst.cstMESepa, True)
                     End If
                 Next
                 If mTables.exists(tabName) Then
@@ -887,7 +917,7 @@ NextRule:
                             For k = 0 To n
                                 fldName = tabIds(k)
                                 If oTab(fldName) IsNot Nothing Then
-                                    PubWeb.f_appItemToList(fldName, subFlds, ESConst.cstMESepa, True)
+                                    pubfunc.f_appItemToList(fldName, subFlds, ESConst.cstMESepa, True)
                                     flds = PubWeb.f_setMinus(flds, fldName, ESConst.cstMESepa)
                                 End If
                             Next
@@ -902,6 +932,7 @@ NextRule:
         Next
     End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys, thisBook As BookProp, ByVal tsNode As XmlElement, ByRef OpenDoRule As String, sChangedFlds As String)
 
 
@@ -916,6 +947,7 @@ NextRule:
         GetRules(OpenDoRule, sChangedFlds, tsNode)
 
     End Sub
+#End If
 
     ''' <summary>
     ''' for querryRules
@@ -928,6 +960,11 @@ NextRule:
     ''' <param name="ruleDescs"></param>
     ''' <param name="appHides"></param>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetQryRules(ByRef oRules As cRuleQrys, ByRef ruleIds As String, op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "",
                                   Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
         'select * from rules where markdeletedtime is null 
@@ -942,19 +979,24 @@ NextRule:
             ' A rule is kept when its Op list shares an item with op. Hidden rules get a resource
             ' key instead of their description.
             If PubWeb.f_hasIntersection(oRules.Item(i).Op, op) Then
-                Call PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
-                Call PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
-                Call PubWeb.f_appItemToList(CStr(r), ruleTypes)
+                Call pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
+                Call pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
+                Call pubfunc.f_appItemToList(CStr(r), ruleTypes)
                 bAppHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                Call PubWeb.f_appItemToList(CStr(bAppHide), appHides)
+                Call pubfunc.f_appItemToList(CStr(bAppHide), appHides)
                 If bAppHide = 1 Then
-                    Call PubWeb.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
+                    Call pubfunc.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
                 Else
-                    Call PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
+                    Call pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
                 End If
             End If
         Next
     End Sub
+#End If
+#End If
+#End If
+#End If
+#End If
 
     ''' <summary>
     ''' for 传统规则
@@ -967,6 +1009,7 @@ NextRule:
     ''' <param name="ruleDescs"></param>
     ''' <param name="appHides"></param>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetQryRules(ByRef oRules As cRules, ByRef ruleIds As String, op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "",
                                   Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
         'select * from rules where markdeletedtime is null 
@@ -979,19 +1022,20 @@ NextRule:
         For i = 0 To oRules.Count - 1
             r = oRules.Item(i).RuleType
             If PubWeb.f_hasIntersection(oRules.Item(i).Op, op) Then
-                Call PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
-                Call PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
-                Call PubWeb.f_appItemToList(CStr(r), ruleTypes)
+                Call pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
+                Call pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
+                Call pubfunc.f_appItemToList(CStr(r), ruleTypes)
                 bAppHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                Call PubWeb.f_appItemToList(CStr(bAppHide), appHides)
+                Call pubfunc.f_appItemToList(CStr(bAppHide), appHides)
                 If bAppHide = 1 Then
-                    Call PubWeb.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
+                    Call pubfunc.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
                 Else
-                    Call PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
+                    Call pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
                 End If
             End If
         Next
     End Sub
+#End If
 
     ''' <summary>
     ''' 根据改动字段查找需要加载的规则
@@ -1000,6 +1044,7 @@ NextRule:
     ''' <param name="sChangedFlds">字段集字符串</param>
     ''' <param name="tsRoot">元数据xmlelement</param>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetRules(ByRef rules As String, sChangedFlds As String, ByRef tsRoot As System.Xml.XmlElement)
 
         If sChangedFlds.Length > 0 Then
@@ -1010,7 +1055,7 @@ NextRule:
                 Dim s() As String = Split(sChangedFlds, "£")
                 sChangedFlds = ""
                 For i As Integer = 0 To UBound(s)
-                    Call PubWeb.f_appItemToList(Split(s(i), "=")(1), sChangedFlds, noDup:=True)
+                    Call pubfunc.f_appItemToList(Split(s(i), "=")(1), sChangedFlds, noDup:=True)
                 Next
             End If
             sChangedFlds = sChangedFlds.Replace("véÀ", "") '去掉特殊分隔符
@@ -1019,12 +1064,13 @@ NextRule:
             Dim tnList As System.Xml.XmlNodeList = tsRoot.SelectNodes("t/d/rf[@b1='" & sChangedFlds & "']")
             If tnList.Count > 0 Then
                 For Each r As System.Xml.XmlElement In tnList
-                    Call PubWeb.f_appItemToList(r.GetAttribute("v1"), rules, ESConst.cstMESepa, True)
+                    Call pubfunc.f_appItemToList(r.GetAttribute("v1"), rules, ESConst.cstMESepa, True)
                 Next
             End If
 
         End If
     End Sub
+#End If
 
 #End Region
 
@@ -1034,6 +1080,7 @@ NextRule:
     ''' the row is given. Example: "0:2.4:1" gives arrV(0)(2)(1);arrV(0)(3)(1);arrV(0)(4)(1), and
     ''' items are joined with ",".
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function getTreeParams(ByVal params As String, ByVal arrV As ArrayList, ByVal thisR As Integer, ByVal thisC As Integer) As String
         Dim ii As Integer
         Dim sRAttrs() As String = params.Split(New Char() {","c})
@@ -1080,6 +1127,7 @@ NextRule:
         Return sr_c_r_c
 
     End Function
+#End If
 
     ''' <summary>
     ''' sIdx is 1-based. Up inserts insertNum empty rows at insertPos. Any other direction inserts

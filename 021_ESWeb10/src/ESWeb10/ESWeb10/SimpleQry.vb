@@ -8,6 +8,7 @@ Partial Public Module SimpleQry
 
 
     '查询部门
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetDeptsById(conn As CESTypeConnState, deptIds As String) As ESDepts
         Dim esRepo As New ESDeptRepo()
         With esRepo
@@ -22,9 +23,11 @@ Partial Public Module SimpleQry
         End With
 
     End Function
+#End If
 
 
     '查询用户
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetUsers(conn As CESTypeConnState, Optional ByVal roleName As String = "", Optional ByVal roleId As Integer = 0, Optional uType As Integer = -1, Optional deptIds As String = "", Optional ByVal withSubDept As Boolean = False, Optional inUserIds As String = "", Optional validOnly As Boolean = False, Optional mgrId As Integer = 0) As ESUsers
         Dim esRepo As New ESUserRepo
         With esRepo
@@ -39,8 +42,10 @@ Partial Public Module SimpleQry
             End If
         End With
     End Function
+#End If
 
     '查询角色
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRoles(conn As CESTypeConnState, roleIds As String) As ESRoles
         Dim esRepo As New ESRoleRepo
         With esRepo
@@ -52,6 +57,8 @@ Partial Public Module SimpleQry
             End If
         End With
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRuleQrys(filter As CESType_FilterRule, Optional fromLocalDB As Boolean = False, Optional conn As CESTypeConnState = Nothing, Optional localDbKey As String = "") As cRuleQrys
 
         Dim esRepo As New cRuleQryRepo
@@ -71,8 +78,10 @@ Partial Public Module SimpleQry
 
 
     End Function
+#End If
 
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRuleInsDetails(filter As CESType_FilterRule, conn As CESTypeConnState) As cRuleInsDetails
 
         Dim esRepo As New cRuleInsDetailRepo
@@ -85,8 +94,10 @@ Partial Public Module SimpleQry
 
 
     End Function
+#End If
 
     '获取子表数据
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetQrySubTabData(conn As connInfo, qryId As Integer, dtId As Integer, dataFilter As String) As CLDBCommon.IESRecordset
         Dim txt As String = ""
         Dim iRecordCount As Integer
@@ -104,7 +115,9 @@ Partial Public Module SimpleQry
 
         End With
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetRulesMail(filter As CESType_FilterRule, conn As CESTypeConnState) As cRuleInsDTs
         Dim esRepo As New cRuleInsDTRepo
         esRepo.Connect(conn)
@@ -115,6 +128,7 @@ Partial Public Module SimpleQry
             Throw New Exception(esRepo.ErrDescription)
         End If
     End Function
+#End If
 
 End Module
 End Namespace

@@ -54,6 +54,7 @@ Partial Public Class WebBook
     ''' <summary>
     ''' The connection is opened here, so every instance is tied to one local database key.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByRef conn As connInfo, ByRef localDba As CLDBCommon.IDBAccessor)
         m_conn = conn
         If localDba Is Nothing = False Then
@@ -63,19 +64,24 @@ Partial Public Class WebBook
         Call ConnectDB()
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function loadFromSession(ByRef thisBookData As BookData) As BaseBook
         Dim bkObj As BaseBook
         bkObj = New BaseBook(m_conn, thisBookData, False, Nothing, False)
         Call dealwithrtcodes(bkObj.BookProp)
         Return bkObj
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
+#End If
 
     Private Sub ClearErr()
         errNumber = 0
@@ -98,6 +104,7 @@ Partial Public Class WebBook
     ''' Returns Nothing on failure, with errNumber and errDesc set. An id or work item opens an
     ''' existing case; otherwise a new case is created from RtId.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function NewBook(ByRef thisBook As BookProp, Optional ByVal userId As Integer = 0, Optional ByVal lastRepref As String = "", Optional ByVal lastKK As String = "", Optional ByVal TransPara As Hashtable = Nothing, _
     Optional ByVal noFormatConditions As Boolean = False, Optional ByVal onlyShowCompletedFlds As Boolean = False) As BaseBook
 
@@ -194,11 +201,14 @@ Partial Public Class WebBook
 
         Return myBook
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub MakeTpRoot(ByRef TpRoot As XmlElement, ByVal thisBook As BookProp)
         Call dealwithrtcodes(thisBook)
         Call dealwithInputs(TpRoot, thisBook)
     End Sub
+#End If
 
     ''' <summary>
     ''' Always resets the output first. Each interval rule adds one line, id:seconds. Minute
@@ -257,18 +267,18 @@ Partial Public Class WebBook
         Dim names As String = ""
         Dim rtypes As String = ""
         For i = 0 To m_QueryRules.Count - 1
-            If PubWeb.f_itemExists(EnumRuleOp.Query, m_QueryRules.Item(i).Op, vbCrLf) AndAlso m_QueryRules.Item(i).AppMenu Then
-                PubWeb.f_appItemToList(m_QueryRules.Item(i).RuleId, ids, vbCrLf, True)
-                PubWeb.f_appItemToList(m_QueryRules.Item(i).RuleName, names, vbCrLf, True)
-                PubWeb.f_appItemToList(m_QueryRules.Item(i).RuleType, rtypes, vbCrLf, False)
+            If pubfunc.f_itemExists(EnumRuleOp.Query, m_QueryRules.Item(i).Op, vbCrLf) AndAlso m_QueryRules.Item(i).AppMenu Then
+                pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleId, ids, vbCrLf, True)
+                pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleName, names, vbCrLf, True)
+                pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleType, rtypes, vbCrLf, False)
             End If
         Next i
 
         For i = 0 To m_updaterules.Count - 1
             If m_updaterules.Item(i).AppMenu Then
-                PubWeb.f_appItemToList(m_updaterules.Item(i).RuleId, ids, vbCrLf, True)
-                PubWeb.f_appItemToList(m_updaterules.Item(i).RuleName, names, vbCrLf, True)
-                PubWeb.f_appItemToList(m_updaterules.Item(i).RuleType, rtypes, vbCrLf, False)
+                pubfunc.f_appItemToList(m_updaterules.Item(i).RuleId, ids, vbCrLf, True)
+                pubfunc.f_appItemToList(m_updaterules.Item(i).RuleName, names, vbCrLf, True)
+                pubfunc.f_appItemToList(m_updaterules.Item(i).RuleType, rtypes, vbCrLf, False)
             End If
         Next
 
@@ -566,20 +576,20 @@ Partial Public Class WebBook
         If Not filterEle Is Nothing Then
             nl = filterEle.SelectNodes("Filter[@ValueType=" & 7 & "]")
             For Each ele In nl
-                PubWeb.f_appItemToList(TrimFldValue(ele.GetAttribute("Value")), relaFlds, ",", True)
+                pubfunc.f_appItemToList(TrimFldValue(ele.GetAttribute("Value")), relaFlds, ",", True)
             Next
         End If
         nl = specRoot.SelectNodes("RelaFld")
         If nl.Count > 0 Then
             For Each ele In nl
-                PubWeb.f_appItemToList(ele.GetAttribute("FldId"), relaFlds, ",", True)
+                pubfunc.f_appItemToList(ele.GetAttribute("FldId"), relaFlds, ",", True)
             Next
         End If
         If relaFlds.Length > 0 Then
             If fldNode.HasAttribute("relaflds") Then
                 oldFlds = fldNode.GetAttribute("relaflds")
                 For Each fldId In relaFlds.Split(","c)
-                    PubWeb.f_appItemToList(fldId, oldFlds, ",", True)
+                    pubfunc.f_appItemToList(fldId, oldFlds, ",", True)
                 Next
                 relaFlds = oldFlds
             End If
@@ -727,6 +737,7 @@ Partial Public Class WebBook
     ''' Errors here are recorded as -201 and are not rethrown. NewBook still builds the book, so
     ''' callers must check errNumber.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub ProcView_(ByRef thisBook As BookProp, ByRef tpRoot As XmlElement, ByRef printProp As String, ByRef inputsRoot As XmlElement, ByVal bNoClearDetail As Boolean, ByVal sLockFlds As String, ByVal sHideFlds As String)
         Dim CanInsert As Boolean
         Dim zzCanPrintCase As Boolean
@@ -819,9 +830,11 @@ Partial Public Class WebBook
             Call RaiseErr(-201, ex.Message)
         End Try
     End Sub
+#End If
     ''' <summary>
     ''' Ids of linked fields in table order, joined by semicolons, for example 4;9.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function getLinkFlds() As String
         Dim fld As ESRtField
         Dim s As String = ""
@@ -840,6 +853,7 @@ Partial Public Class WebBook
         Next tbIndex
         Return s
     End Function
+#End If
     ''' <summary>
     ''' OnlyView -1 makes a field view-only. Hidden fields are handled last, so a field that is both
     ''' locked and hidden ends at -3.
@@ -1010,6 +1024,7 @@ Partial Public Class WebBook
     ''' Hashtable.Add throws on a duplicate key. Call this at most once per WebBook instance, and
     ''' never together with another path that adds the same names.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealMenu(ByVal thisBook As BookProp)
         If thisBook.IsReadOnly Then
             SetCommonMenu()
@@ -1091,10 +1106,13 @@ Partial Public Class WebBook
             End If
         End If
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealRuleMenu(ByVal btnName As String, ByVal sText As String)
         maRuleMenus.Add(btnName, sText)
     End Sub
+#End If
 
     ''' <summary>
     ''' Adds five fixed entries. A second call on the same instance throws on the duplicate keys.
@@ -1112,6 +1130,7 @@ Partial Public Class WebBook
     ''' It also merges the touched columns into changedFlds, keyed by table. The result is joined
     ''' back with commas and tabs.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function noClear(ByVal sLastKK As String, ByVal kk As String, ByRef bNoClearDetail As Boolean, ByRef changedFlds As String) As Boolean
         Dim i As Integer
         Dim flds() As String '
@@ -1181,11 +1200,11 @@ Partial Public Class WebBook
                         End If
                         ' The field is listed for clearing on the detail tables below even when
                         ' the dynamic copy was skipped.
-                        PubWeb.f_appItemToList(fldName, resultV, vbTab, True)
-                        PubWeb.f_appItemToList(fldName, rdFlds, ",", True)
+                        pubfunc.f_appItemToList(fldName, resultV, vbTab, True)
+                        pubfunc.f_appItemToList(fldName, rdFlds, ",", True)
                         'hand没有复制
                         If thistable.Style = CESEnum_TabStyle.hand Then
-                            PubWeb.f_appItemToList(fldName, arrFlds(thisFldObj.HeadMark), ",", True)
+                            pubfunc.f_appItemToList(fldName, arrFlds(thisFldObj.HeadMark), ",", True)
                         End If
                     End If
                     thisFldObj = Nothing
@@ -1242,6 +1261,7 @@ Partial Public Class WebBook
         End If
         Return True
     End Function
+#End If
 
     ''' <summary>
     ''' transHash maps a field key to an ArrayList of values, one per row. On dynamic tables the
@@ -1310,7 +1330,7 @@ Partial Public Class WebBook
                     validFldIdstr = thiskeyid
                     If SrcChgFlds.ContainsKey(validFldIdstr) Then
                         tofoundStr = SrcChgFlds(validFldIdstr)
-                        PubWeb.f_appItemToList(thisFieldID, tofoundStr, ",", True)
+                        pubfunc.f_appItemToList(thisFieldID, tofoundStr, ",", True)
                         SrcChgFlds(validFldIdstr) = tofoundStr
                     Else
                         SrcChgFlds.Add(validFldIdstr, thisFieldID)
@@ -1392,6 +1412,7 @@ Partial Public Class WebBook
     ''' numeric key is compared with field ids, anything else with field names. The first match over
     ''' all tables wins. When nothing matches, tab is left unchanged and Nothing is returned.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESRtTables, ByRef tab As ESRtTable) As ESRtField
         Dim fatherFld As String = ""
         Dim ff As Boolean = False
@@ -1430,11 +1451,13 @@ Partial Public Class WebBook
         tab = f_tab
         Return f_fld
     End Function
+#End If
 
     ''' <summary>
     ''' clientHash is cleared first. Only fields with edit style 2, 3 or 4 are examined. The parent
     ''' of a dynamic field must carry a tableId attribute.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetTreeInfo(ByRef clientHash As Hashtable, ByRef tpRoot As XmlElement, ByRef tsNode As XmlElement)
         clientHash.Clear()
 
@@ -1481,6 +1504,7 @@ Partial Public Class WebBook
 
         Next
     End Sub
+#End If
     ''' <summary>
     ''' One entry is kept per tree and field id, and the first call for a key wins. The stored list
     ''' holds the field id and the tree parameters joined by CRLF.

@@ -21,24 +21,29 @@ Namespace ESWeb10.ESWeb10
 		''' <summary>
 		''' When the setting is absent and no default is given, this returns "" rather than Nothing.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Function GetSettings(name As String, Optional defaultV As Object = Nothing) As Object
 			Dim v = ConfigurationManager.AppSettings(name)
 			If v IsNot Nothing Then Return v
 			Return IIf(defaultV Is Nothing, "", defaultV)
 		End Function
+#End If
 		''' <summary>
 		''' An empty query value counts as missing, so defaultV comes back for both "?name=" and no
 		''' name at all.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Function GetRequest(request As HttpRequest, name As String, Optional defaultV As Object = Nothing) As Object
 			Dim v As String = request.QueryString(name)
 			If String.IsNullOrEmpty(v) Then Return defaultV
 			Return v
 		End Function
+#End If
 		''' <summary>
 		''' Writes only when the request lacks this key or holds a different value. An unchanged
 		''' value sends no cookie, so its one-year expiry is not renewed.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Sub SaveCookie(request As HttpRequest, response As HttpResponse, name As String, key As String, val As String, Optional path As String = "")
 			If request.Cookies(name) IsNot Nothing Then
 				If Not String.IsNullOrEmpty(request.Cookies(name)(key)) Then
@@ -50,9 +55,11 @@ Namespace ESWeb10.ESWeb10
 			' The expiry is set on every write, one year from server local time.
 			response.Cookies(name).Expires = System.DateTime.Now.AddYears(1)
 		End Sub
+#End If
 		''' <summary>
 		''' An empty stored value counts as absent, so defaultV is returned.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Function GetCookie(request As HttpRequest, name As String, key As String, Optional defaultV As String = "") As String
 			Dim v = defaultV
 			If request.Cookies(name) IsNot Nothing Then
@@ -62,7 +69,9 @@ Namespace ESWeb10.ESWeb10
 			End If
 			Return v
 		End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Sub LinkStyle(page As Page, styleLink As String)
 			Dim link As New System.Web.UI.HtmlControls.HtmlLink
 
@@ -74,7 +83,9 @@ Namespace ESWeb10.ESWeb10
 
 			page.Header.Controls.Add(link)
 		End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Sub LinkJs(page As Page, jsUrl As String)
 			Dim script = New System.Web.UI.HtmlControls.HtmlGenericControl
 
@@ -84,20 +95,25 @@ Namespace ESWeb10.ESWeb10
 
 			page.Header.Controls.Add(script) ' 添加 js路径 的 script ， 也可作用于 head 下级
 		End Sub
+#End If
 		''' <summary>
 		''' With the initial value this yields "?v=20250213911", so it is meant to be appended to a
 		''' URL that has no query string yet.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Function GetSrcVer() As String
 			Return "?v=" + WebPubFunc.m_sVer
 		End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Shared Sub SetSrcVer(v As String)
 			If String.IsNullOrEmpty(v) Then Return
 			' A value equal to the current one leaves the shared field untouched.
 			If String.Compare(v, m_sVer) = 0 Then Return
 			m_sVer = v
 		End Sub
+#End If
 	End Class
 
 End Namespace
@@ -107,18 +123,23 @@ Namespace ESWeb10.ESWeb10.inc
 		''' <summary>
 		''' Returns the first "xhid" value. This throws when the collection has no "xhid" entry.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Function getXHID(coll As Specialized.NameValueCollection) As String
 			Return coll.GetValues("xhid")(0).ToString
 		End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Function joinClnArrvToSession(params As String, ByRef page As Page, bookKey As String, Optional paramsIsEncoded As Boolean = False) As ArrayList
 			' Passes page.Server so encoded params can be URL-decoded.
 			Return joinClnArrvToSession(params, page.Session, bookKey, paramsIsEncoded, page.Server)
 		End Function
+#End If
 		''' <summary>
 		''' Applies JSON cell edits to the book stored under bookKey in session("data"). A missing
 		''' book throws with the resource message, including when the session has no "data" yet.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Function joinClnArrvToSession(params As String, ByRef session As HttpSessionState, bookKey As String, Optional paramsIsEncoded As Boolean = False, Optional httpServerUtility As HttpServerUtility = Nothing) As ArrayList
 			Dim arrClnArrV As ArrayList
 			Dim dataBook As BookData
@@ -150,11 +171,13 @@ Namespace ESWeb10.ESWeb10.inc
 			session("data") = ht
 			Return arrClnArrV
 		End Function
+#End If
 		''' <summary>
 		''' Each edit addresses arrV(iRow)(iSec)(iCln), a cell Hashtable. For example
 		''' {"iRow":2,"iSec":0,"iCln":3,"v":"5"} sets that cell's "v" to "5". The parsed edits are
 		''' returned through arrFill. If getTxt is True, oBaseBook must be set.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Function joinClnArrV(ByRef arrV As ArrayList, params As String, Optional paramsIsEncoded As Boolean = False, Optional httpServerUtility As HttpServerUtility = Nothing, Optional ByRef arrFill As ArrayList = Nothing,
 								  Optional getTxt As Boolean = False, Optional oBaseBook As BaseBook = Nothing) As ArrayList
 			Dim iRow, iSec, iCln As Integer
@@ -203,12 +226,14 @@ Namespace ESWeb10.ESWeb10.inc
 			End While
 			Return arrV
 		End Function
+#End If
 
 		''' <summary>
 		''' Maps each families element's layoutClass to the inner texts of its children. The first
 		''' element for a class wins and later ones are ignored. A missing attribute gives the key
 		''' "". Every child node must be an element.
 		''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 		Public Function getOpsHash(rcRoot As System.Xml.XmlElement) As Hashtable
 			Dim cpls As System.Xml.XmlNodeList
 			Dim cpl As System.Xml.XmlElement
@@ -236,6 +261,7 @@ Namespace ESWeb10.ESWeb10.inc
 
 			Return ht
 		End Function
+#End If
 	End Module
 End Namespace
 

@@ -25,6 +25,7 @@ From {
     ''' <param name="path">非网络上传下载接口时留空</param>
     ''' <param name="createDBAlways"></param>
     ''' <returns></returns>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Shared Function NewDB(ByRef thisconn As connInfo, Optional ByVal path As String = "", Optional ByVal createDBAlways As Boolean = False) As Boolean
         If path Is Nothing Then path = ""
         ' Returns False without changes when a local database is already open, unless
@@ -68,6 +69,7 @@ From {
         End Try
 
     End Function
+#End If
 
     ''' <summary>
     ''' 把onlyRecord那条记录保存到本地缓存库
@@ -78,6 +80,7 @@ From {
     ''' <param name="conn">缓存库连接</param>
     ''' <param name="localDBKey">缓存库key，主要用于清空数据</param>
     ''' <param name="saveLinkAndPic">是否要保存链接和图片，word转入其他格式不用保存链接和图片</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     <CLSCompliant(False)>
     Public Shared Sub RcXml2LocalDB(ByVal root As XmlElement, ByVal rtId As String, ByVal kk As String, ByRef conn As CLDBCommon.IDBAccessor, ByVal localDBKey As String, Optional ByVal saveLinkAndPic As Boolean = False, Optional onSaveByXl As Boolean = False)
         ' All tables, links and pictures for kk are written in one transaction. Any exception
@@ -153,6 +156,7 @@ From {
             Throw ex
         End Try
     End Sub
+#End If
 
     ''' <summary>
     ''' 把link的xml信息保存到缓存库
@@ -597,6 +601,7 @@ From {
     ''' <param name="conn">缓存数据库连接</param>
     ''' <returns>hash表，值为系统id，引用为可选项值的hash表</returns>
     ''' <remarks></remarks>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function getOpsHash(ByRef conn As IDBAccessor, kk As String) As Hashtable
         Dim tmpHt As Hashtable = New Hashtable
         Dim params As cESParams = New cESParams
@@ -633,6 +638,7 @@ From {
         Return tmpHt
 
     End Function
+#End If
 
 End Class
 End Namespace

@@ -13,7 +13,15 @@ Partial Public Class BaseBook
     ''' </summary>
     ''' <remarks></remarks>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As ArrayList
+#End If
+#End If
+#End If
+#End If
 #End If
 
     ''' <summary>
@@ -21,7 +29,15 @@ Partial Public Class BaseBook
     ''' </summary>
     ''' <remarks></remarks>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
+#End If
+#End If
+#End If
+#End If
 #End If
 
     Private m_udtErrInfo As ErrInfo
@@ -262,7 +278,7 @@ Partial Public Class BaseBook
                                 rsTmp.fields("bSheetProc") <> 0, pbOnlySave, bChanged)
                 ' Only records whose cells actually changed are added to the context.
                 If bChanged Then
-                    PubWeb.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
+                    pubfunc.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
                 End If
                 rsTmp.MoveNext()
             Loop

@@ -1,9 +1,7 @@
 Namespace ESWeb10.Resources
 Partial Public Class res
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Shared resourceCulture As Global.System.Globalization.CultureInfo
-#End If
 
     Public Shared ReadOnly Property S00088() As String
         Get

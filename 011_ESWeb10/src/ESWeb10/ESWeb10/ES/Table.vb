@@ -12,19 +12,15 @@ Namespace ESWeb10.ESWeb10.ES
         Public Shared ROW_DEATIL_TABLE As Short = 2
         Public Shared COL_DEATIL_TABLE As Short = 3
         Public Shared CROSS_TABLE As Short = 4
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal tableNode As XmlElement)
             moTableNode = tableNode
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property tableCategory() As Short
             Get
                 Dim shCate As Short = CShort(moTableNode.GetAttribute("s"))
                 Return shCate
             End Get
         End Property
-#End If
     End Class
     Partial Public Class Field
         Private moTableNode As XmlElement
@@ -38,7 +34,6 @@ Namespace ESWeb10.ESWeb10.ES
         Public Shared PLAIN_FIELD As Short = 0
         Public Shared CROSS_TABLE_ROW As Short = 1
         Public Shared CROSS_TABLE_COLUMN As Short = 2
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal templateRoot As XmlElement, ByVal fieldId As String)
             msFieldId = fieldId
             ' The field must exist as an f element under ts/t of the root; its parent t element
@@ -47,29 +42,23 @@ Namespace ESWeb10.ESWeb10.ES
             moTableNode = CType(moFieldNode.ParentNode, XmlElement)
             mlTId = CType(moTableNode.GetAttribute("i"), Integer)
         End Sub
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal fieldNode As XmlElement)
             moTableNode = CType(fieldNode.ParentNode, XmlElement)
             msFieldId = fieldNode.GetAttribute("i")
             moFieldNode = fieldNode
             mlTId = CType(moTableNode.GetAttribute("i"), Integer)
         End Sub
-#End If
         Private Function isNull(ByVal o As String) As Boolean
             Return o Is Nothing Or o.Length = 0
         End Function
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property tabId() As Integer
             Get
                 tabId = mlTId
             End Get
         End Property
-#End If
         ''' <summary>
         ''' Built on first access and reused afterwards.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property parentTable() As Table
             Get
                 If moTable Is Nothing Then
@@ -78,12 +67,10 @@ Namespace ESWeb10.ESWeb10.ES
                 Return moTable
             End Get
         End Property
-#End If
         ''' <summary>
         ''' XmlElement.GetAttribute returns an empty string for a missing attribute, so tree and
         ''' tpara give Nothing for both a missing and an empty attribute.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property tree() As String
             Get
                 If isNull(moFieldNode.GetAttribute("tree")) Then
@@ -93,8 +80,6 @@ Namespace ESWeb10.ESWeb10.ES
                 End If
             End Get
         End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property tpara() As String
             Get
                 If isNull(moFieldNode.GetAttribute("tpara")) Then
@@ -104,18 +89,14 @@ Namespace ESWeb10.ESWeb10.ES
                 End If
             End Get
         End Property
-#End If
         ''' <summary>
         ''' The "sh" attribute is reduced by one for the sheet part: sh 2, r1 5, c1 3 gives "1:5:3".
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property coordinates() As String
             Get
                 Return CType(moFieldNode.ParentNode, XmlElement).GetAttribute("sh") - 1 & ":" & moFieldNode.GetAttribute("r1") & ":" & moFieldNode.GetAttribute("c1")
             End Get
         End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property coordinatesEx(Optional ByVal tId As Integer = 0) As String
             Get
                 ' Branches are checked in this order, and each later test uses Or, so either the
@@ -144,20 +125,15 @@ Namespace ESWeb10.ESWeb10.ES
                 End If
             End Get
         End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property fieldId() As String
             Get
                 Return msFieldId
             End Get
         End Property
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         ReadOnly Property fieldCategory() As Short
             Get
                 Return CShort(moFieldNode.GetAttribute("hm"))
             End Get
         End Property
-#End If
     End Class
 End Namespace

@@ -6,11 +6,9 @@ Imports ESWeb10.ESWeb10
 Namespace ESWeb10.ESWeb10.inc
 Partial Public Module mainfunc
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function getXHID(ByVal coll As Collections.Specialized.NameValueCollection) As String
         Return coll.GetValues("xh-id")(0).ToString
     End Function
-#End If
 
     ''' <summary>
     ''' arr 获取相关参数arr 然后进行拼接
@@ -19,13 +17,10 @@ Partial Public Module mainfunc
     ''' <param name="bookKey"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function joinClnArrvToSession(params As String, ByRef page As Page, bookKey As String, Optional paramsIsEncoded As Boolean = False) As ArrayList
         Return joinClnArrvToSession(params, page.Session, bookKey, paramsIsEncoded, page.Server)
     End Function
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function joinClnArrvToSession(params As String, ByRef session As System.Web.SessionState.HttpSessionState, bookKey As String, Optional paramsIsEncoded As Boolean = False, Optional httpServerUtility As HttpServerUtility = Nothing) As ArrayList
         Dim hts As Hashtable
 
@@ -61,7 +56,6 @@ Partial Public Module mainfunc
 
         Return res
     End Function
-#End If
 
     ''' <summary>
     ''' 将param参数拼接到arrV中，返回arrV
@@ -70,7 +64,6 @@ Partial Public Module mainfunc
     ''' <param name="arrV"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function joinClnArrV(ByRef arrV As ArrayList, params As String, Optional paramsIsEncoded As Boolean = False, Optional httpServerUtility As HttpServerUtility = Nothing, Optional ByRef arrFill As ArrayList = Nothing, Optional getTxt As Boolean = False, Optional oBaseBook As BaseBook = Nothing) As ArrayList
         Dim colId As Integer
         Dim rowId As Integer
@@ -120,7 +113,6 @@ Partial Public Module mainfunc
 
         Return arrV
     End Function
-#End If
 
     ''' <summary>
     ''' 获取指定节点下所有<ops sn="abc">之间的内容 返回一个hashTable，key是ops的sn属性值，value是该节点内容组成的ArrayList
@@ -128,7 +120,6 @@ Partial Public Module mainfunc
     ''' <param name="rcRoot"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function getOpsHash(ByVal rcRoot As XmlElement) As Hashtable
         Dim dic As New Hashtable
         Dim nodes As XmlNodeList = rcRoot.GetElementsByTagName("ops")
@@ -156,7 +147,6 @@ Partial Public Module mainfunc
 
         Return dic
     End Function
-#End If
 
 End Module
 

@@ -14,14 +14,18 @@ Partial Public Class Table
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared CROSS_TABLE As Short = 4
 #End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Sub New(ByVal tableNode As XmlElement)
         m_tableNode = tableNode
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property tableCategory() As Short
         Get
             Return CShort(m_tableNode.GetAttribute("Type"))
         End Get
     End Property
+#End If
 
 End Class
 Partial Public Class Field
@@ -40,6 +44,7 @@ Partial Public Class Field
     Public Shared CROSS_TABLE_COLUMN As Short = 2
 #End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Sub New(ByVal templateRoot As XmlElement, ByVal fieldId As String)
         m_fieldId = fieldId
         ' Only the first Field under a Tab whose Id matches is used. If none matches, m_fieldNode
@@ -50,20 +55,34 @@ Partial Public Class Field
         ' throws.
         m_tabId = m_fieldTableNode.GetAttribute("Id")
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Sub New(ByVal fieldNode As XmlElement)
         m_fieldTableNode = fieldNode.ParentNode
         m_fieldId = fieldNode.GetAttribute("Id")
         m_fieldNode = fieldNode
         m_tabId = m_fieldTableNode.GetAttribute("Id")
     End Sub
+#End If
     Private Function isNothingOrEmpty(ByVal str As String) As Boolean
         Return str Is Nothing Or str.Length = 0
     End Function
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property tabId() As Integer
         Get
             Return m_tabId
         End Get
     End Property
+#End If
+#End If
+#End If
+#End If
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property parentTable() As Table
         Get
             ' The Table wrapper is built on first use and reused after that.
@@ -73,6 +92,8 @@ Partial Public Class Field
             Return m_table
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property tree() As String
         Get
             ' GetAttribute returns an empty string for an absent attribute, so absent and empty
@@ -84,7 +105,9 @@ Partial Public Class Field
             End If
         End Get
     End Property
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property tpara() As String
         Get
             If isNothingOrEmpty(m_fieldNode.GetAttribute("Tpara")) Then
@@ -94,6 +117,8 @@ Partial Public Class Field
             End If
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property coordinates() As String
         '获取该字段的坐标,
         '例如:
@@ -106,6 +131,8 @@ Partial Public Class Field
             Return CDbl(CType(m_fieldNode.ParentNode, XmlElement).GetAttribute("r")) - 1 & "," & m_fieldNode.GetAttribute("C")
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property coordinatesEx(Optional ByVal tId As Integer = 0) As String
         '这个函数是对coordinates的补充对于扩展表,当需要获取任意一个副本上的字段坐标时要使用本函数.
         Get
@@ -140,18 +167,23 @@ Partial Public Class Field
             End If
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property fieldId() As String
         '获取字段Id
         Get
             Return m_fieldId
         End Get
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property fieldCategory() As Short
         '获取字段类型
         Get
             Return CShort(m_fieldNode.GetAttribute("Type"))
         End Get
     End Property
+#End If
 End Class
 End Namespace
 
@@ -324,6 +356,7 @@ Partial Public Class xlField
     Public SpecialBaseType As Integer
 #End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property rng0() As xlRng
         Get
             Return L0rng
@@ -332,6 +365,8 @@ Partial Public Class xlField
             Me.L0rng = Value
         End Set
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Property rng() As xlRng
         Get
             Return m_Rng
@@ -340,6 +375,7 @@ Partial Public Class xlField
             Me.m_Rng = Value
         End Set
     End Property
+#End If
     Friend Shared Function FieldLocalName(ByVal fieldIdValue As Integer) As String
         Return "FLD" & fieldIdValue
     End Function
@@ -387,6 +423,7 @@ Partial Public Class xlTable
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public required As Boolean  '是否要求输入/扫描
 #End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property tabId() As Integer
         Get
             Return m_tabId
@@ -399,6 +436,8 @@ Partial Public Class xlTable
             m_localName = "Tab" & CStr(Value)
         End Set
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property LocalName() As String
         Get
             Return m_localName
@@ -407,11 +446,14 @@ Partial Public Class xlTable
             m_localName = Value
         End Set
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property fieldNum() As Integer
         Get
             Return Me.m_fields.Count
         End Get
     End Property
+#End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property fld(ByVal indexBaseOneOrName) As xlField
         Get
@@ -432,6 +474,7 @@ Partial Public Class xlTable
     End Sub
 
     '为了在创建XBRL文档时能正确恢复表域的扩展,
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property ExtDownward() As Boolean
         Get
             Return (Me.m_extDownward = 1)
@@ -441,6 +484,8 @@ Partial Public Class xlTable
             Me.m_extDownward = IIf(Value, 1, 0)
         End Set
     End Property
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Property ExtRightward() As Boolean
         Get
             Return (Me.m_extRightward = 1)
@@ -449,6 +494,7 @@ Partial Public Class xlTable
             Me.m_extRightward = IIf(Value, 1, 0)
         End Set
     End Property
+#End If
     Friend Shared Function TableLocalName(ByVal tableIdValue As Integer) As String
         Return "TAB" & tableIdValue
     End Function
@@ -457,14 +503,19 @@ End Class
 Partial Public Class xlTables
     Private m_tables As New Collection
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function Count() As Integer
         Return m_tables.Count
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub Remove(ByVal index)
         ' Removing a missing index is ignored.
         On Error Resume Next
         m_tables.Remove(index)
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function exists(ByVal index) As Boolean
         Dim tmp As xlTable
         ' A failed lookup leaves tmp as Nothing, so exists returns False and does not throw.
@@ -476,11 +527,15 @@ Partial Public Class xlTables
             exists = True
         End If
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function item(ByVal index) As xlTable
         ' A missing index returns Nothing.
         On Error Resume Next
         item = CType(m_tables.Item(index), xlTable)
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub Add(ByVal itm As xlTable)
         On Error GoTo reDeclare
         m_tables.Add(itm, itm.LocalName, Nothing, Nothing)
@@ -494,6 +549,8 @@ reDeclare:
             m_tables.Add(itm, itm.LocalName, Nothing, Nothing)
         End If
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub clear()
         Dim index As Integer
         On Error GoTo reDeclare
@@ -505,6 +562,12 @@ reDeclare:
         Exit Sub
 reDeclare:
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFld(ByVal rtfId As Integer) As xlField
         Dim s_rfd_localName As String
 
@@ -512,6 +575,12 @@ reDeclare:
         s_rfd_localName = "FLD" & rtfId
         Return GetFld(s_rfd_localName)
     End Function
+#End If
+#End If
+#End If
+#End If
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ExistsFld(ByVal rtfId As Integer, Optional ByRef rttId As Integer = 0) As Boolean
         Dim field As xlField
         ' For id 0 the method returns before rttId is reset, so the caller's value is left
@@ -524,6 +593,8 @@ reDeclare:
         End If
         Return Not field Is Nothing
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFld(ByVal localName As String) As xlField
         Dim index As Integer
         Dim table As xlTable
@@ -540,6 +611,8 @@ reDeclare:
         Next
         Return field
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetIsMergeFldsOnRC(ByVal flag As String, ByVal ROrC As Integer) As String
         'flag:"r",if ROrC indicate a Row,get the merged fld on this Row
         '    "c",if ROrC indicate a Column,get the merged fld on this Column
@@ -564,13 +637,14 @@ reDeclare:
                         b = If(field.rng.c1 > ROrC OrElse field.rng.c2 < ROrC, False, True)
                     End If
                     If b Then
-                        Call PubWeb.f_appItemToList(field.LocalName, fieldList, ",", True)
+                        Call pubfunc.f_appItemToList(field.LocalName, fieldList, ",", True)
                     End If
                 End If
             Next
         Next
         Return fieldList
     End Function
+#End If
 
 End Class
 End Namespace
