@@ -354,3 +354,14 @@ Namespace ESWeb10.ESWeb10
         End Sub
     End Module
 End Namespace
+
+Namespace ESWeb10.ESWeb10
+    Partial Public Class xlTable
+        ''' <summary>The field by 1-based index or name: the default property fld under the name its callers also use.</summary>
+        Public ReadOnly Property Item(ByVal indexBaseOneOrName) As xlField
+            Get
+                Return fld(indexBaseOneOrName)
+            End Get
+        End Property
+    End Class
+End Namespace

@@ -107,7 +107,7 @@ Namespace ESWeb10.ESWeb10
             '匹配更长的空白位置
             tc = New System.Web.UI.WebControls.TableCell
             tr.Cells.Add(tc)
-            tr.BackColor = Drawing.Color.FromName(bgColor)
+            tr.BackColor = System.Drawing.Color.FromName(bgColor)
         End Sub
 
         '创建下拉列表,并根据默认值来设定之
@@ -1551,29 +1551,29 @@ Namespace ESWeb10.ESWeb10
                             fold_nodeStyle = cellnum("color" & fold_nodeNum).ToString()
                             Select Case fold_nodeStyle
                                 Case "[黑色]", "[black]"
-                                    tc.ForeColor = Drawing.Color.Black
+                                    tc.ForeColor = System.Drawing.Color.Black
                                 Case "[白色]", "[White]"
-                                    tc.ForeColor = Drawing.Color.White
+                                    tc.ForeColor = System.Drawing.Color.White
                                 Case "[红色]", "[red]"
-                                    tc.ForeColor = Drawing.Color.Red
+                                    tc.ForeColor = System.Drawing.Color.Red
                                 Case "[青色]", "[cyan]"
-                                    tc.ForeColor = Drawing.Color.Cyan
+                                    tc.ForeColor = System.Drawing.Color.Cyan
                                 Case "[蓝色]", "[blue]"
-                                    tc.ForeColor = Drawing.Color.Blue
+                                    tc.ForeColor = System.Drawing.Color.Blue
                                 Case "[黄色]", "[yellow]"
-                                    tc.ForeColor = Drawing.Color.Yellow
+                                    tc.ForeColor = System.Drawing.Color.Yellow
                                 Case "[洋红]", "[fuchsia]"
-                                    tc.ForeColor = Drawing.Color.Fuchsia
+                                    tc.ForeColor = System.Drawing.Color.Fuchsia
                                 Case "[绿色]", "[green]"
-                                    tc.ForeColor = Drawing.Color.Green
+                                    tc.ForeColor = System.Drawing.Color.Green
                                 Case Else
-                                    tc.ForeColor = Drawing.Color.FromArgb(ffontcolor)
+                                    tc.ForeColor = System.Drawing.Color.FromArgb(ffontcolor)
                             End Select
                         End If
                     Else
-                        If tc.ForeColor <> Drawing.Color.Red Then
+                        If tc.ForeColor <> System.Drawing.Color.Red Then
                             tc.Style.Remove("color")
-                            tc.ForeColor = Drawing.Color.FromArgb(ffontcolor)
+                            tc.ForeColor = System.Drawing.Color.FromArgb(ffontcolor)
                         End If
                     End If
                     Dim selP As XmlElement = CType(objDOM.SelectSingleNode("root/fill"), XmlElement)
