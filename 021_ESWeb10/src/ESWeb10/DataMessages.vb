@@ -9,20 +9,10 @@ Namespace ESWeb10
 
         Public Class DataMessage
             Implements IClassSendToMb
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
             Public Sub New(ByVal paraMsg As String, ByVal paraWiId As String)
                 Me.msg = paraMsg
                 Me.wiId = paraWiId
             End Sub
-#End If
-#End If
-#End If
-#End If
-#End If
             Public Function ToJson() As Collections.Hashtable Implements IClassSendToMb.ToJson
                 Dim hs As New Collections.Hashtable
 
@@ -37,18 +27,8 @@ Namespace ESWeb10
 
         End Class
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New()
         End Sub
-#End If
-#End If
-#End If
-#End If
-#End If
 
         Public Sub AddItem(ByVal msg As String, ByVal wiId As String)
             Me.list.Add(New DataMessage(msg, wiId))

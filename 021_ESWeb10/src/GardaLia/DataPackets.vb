@@ -480,21 +480,11 @@ Public Class DataMbTmpsWiTodo : Implements IClassSendToMb
         ''' This is the only constructor, so every item needs all three values. They are stored
         ''' without checks, and a Nothing title is sent as it is.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(paraRtId As String, paraTitle As String, paraNum As Integer)
             rtId = paraRtId
             title = paraTitle
             num = paraNum
         End Sub
-#End If
-#End If
-#End If
-#End If
-#End If
 
         Public Function ToJson() As Hashtable Implements IClassSendToMb.ToJson
             Dim results As Hashtable = New Hashtable()

@@ -54,7 +54,6 @@ Partial Public Class ESFormat
     ''' <param name="sV">原始值</param>
     ''' <param name="sTxt">格式化后的值</param>
     ''' <returns>True:成功，False：没有匹配的列</returns>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function getValByStyle(ByVal sFldId As String, ByRef sV As String, ByRef sTxt As String) As Boolean
         Dim bFormat As Boolean = False
         Dim [oN] As XmlElement = Nothing
@@ -82,7 +81,6 @@ Partial Public Class ESFormat
 
         Return bFormat
     End Function
-#End If
 
     ''' <summary>
     ''' 获取单元格 Local 格式

@@ -90,8 +90,10 @@ Namespace ESWeb10.ESWeb10
         End Sub
 #End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal sFldId As String, ByRef sV As String, ByRef sTxt As String)
         End Sub
+#End If
 
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal tpRoot As XmlElement, ByVal sh As Integer, ByVal r As Long, ByVal c As Long, ByRef sV As String, ByRef sTxt As String)

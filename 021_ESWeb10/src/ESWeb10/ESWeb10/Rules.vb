@@ -23,17 +23,7 @@ Partial Public Class Rules
     Private mDebug As ESDebug 'For Debug method 
     Private rm As System.Resources.ResourceManager
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private thisBook As BaseBook '一个连接只可能打开一个Book实例
-#End If
-#End If
-#End If
-#End If
-#End If
     Private mTables As xlTables
 
     Private oDB As CLDBCommon.IDBAccessor
