@@ -32,6 +32,10 @@ Namespace ESWeb10.ESWeb10
         Public addLogOnLogout As Boolean
         Public hostname As String = ""
         Public HasWorkFlow As Boolean
+        Public loginInfoForShow As String = ""
+        Public un As Integer
+        Public AcctDay As Integer
+        Public DftRtId As String = ""
 
         ''' <summary>The session's local database, under the names the form code uses for it.</summary>
         Public Property localDBConn As IDBAccessor
@@ -103,6 +107,11 @@ Namespace ESWeb10.ESWeb10
         Public hasRulesMenu As Boolean
         Public hasRulesManual As Boolean
         Public BtnSaveCaption As String = ""
+        Public AepUrl As String = ""
+        Public LinkFlds As String = ""
+        Public bCaseEdit As Boolean
+        Public bCaseRedo As Boolean
+        Public canPrintCase As Boolean
 
         Public Sub New()
         End Sub
@@ -364,4 +373,12 @@ Namespace ESWeb10.ESWeb10
             End Get
         End Property
     End Class
+End Namespace
+
+Namespace ESWeb10.ESWeb10
+    ''' <summary>Where errWindow.innerScript registers a script: High in the form's head block (0), Low as start-up script after the controls.</summary>
+    Public Enum ESScriptPriority
+        High = 0
+        Low = 1
+    End Enum
 End Namespace

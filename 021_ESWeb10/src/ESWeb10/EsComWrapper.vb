@@ -27,17 +27,9 @@ Namespace ESWeb10
         ''' PubWeb.ReleaseComObject.
         ''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByRef comObj As Object)
             m_obj = comObj
         End Sub
-#End If
-#End If
-#End If
-#End If
 #End If
 
         ''' <summary>

@@ -185,7 +185,7 @@ nextLoop:
         Dim oUser As ESUser
         Dim oListItem As ListItem
         Dim i, userId As Integer
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
 
         Try
             If ViewState("userId") = "" Then
@@ -232,7 +232,7 @@ nextLoop:
         Dim oUser As New ESUser
         Dim oHome As New ESCore3.ESHome
         Dim oHomeRepo As New ESCore3.ESHomeRepo
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
         Dim isBuiltInUser As Boolean = False
 
         Try
@@ -339,9 +339,9 @@ nextLoop:
     End Sub
     Private Sub showSuperInfo(ByVal oUser As ESUser)
         Dim userId As Integer
-        Dim mgrType As ESCore3.CESEnum_MgrType
+        Dim mgrType As CESEnum_MgrType
         Dim i As Integer
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
 
         repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
 
@@ -353,13 +353,13 @@ nextLoop:
         mgrType = oUser.UserMgr.MgrType
         userId = oUser.UserMgr.MgrId
 
-        If (oUser.UserMgr.MgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_SUPER) Then
+        If (oUser.UserMgr.MgrType = CESEnum_MgrType.ROLE_MGR_TYPE_SUPER) Then
             rdoSuperRole.Checked = True
 
-        ElseIf (oUser.UserMgr.MgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER) Then
+        ElseIf (oUser.UserMgr.MgrType = CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER) Then
             rdoNoSuper.Checked = True
 
-        ElseIf (oUser.UserMgr.MgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE) Then
+        ElseIf (oUser.UserMgr.MgrType = CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE) Then
             rdoThisRole.Checked = True
 
             For i = 0 To selRole.Items.Count - 1
@@ -389,7 +389,7 @@ nextLoop:
             End Try
 
             hidSuperDeptId.Value = oUser.UserMgr.DeptId
-        ElseIf mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_USER Then
+        ElseIf mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_USER Then
             rdoPerson.Checked = True
 
             For i = 0 To selUser.Items.Count - 1
@@ -406,7 +406,7 @@ nextLoop:
     Private Sub showRoleInfo(ByVal oUser As ESUser, ByVal isBuiltInUser As Boolean)
         Dim i As Integer
         Dim userRolesStr As String = ","
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
 
         Try
             repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -438,7 +438,7 @@ nextLoop:
         End Try
     End Sub
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOk.Click
-        Dim userRepo As New ESCore3.ESUserRepo
+        Dim userRepo As New ESUserRepo
         Dim deptRepo As New ESCore3.ESDeptRepo
         Dim oUser As New ESUser
         Dim oDept As New ESDept
@@ -691,18 +691,18 @@ nextLoop:
         End Try
     End Function
     Private Function setSuper(ByRef oUser As ESUser) As Boolean
-        Dim mgrType As ESCore3.CESEnum_MgrType
+        Dim mgrType As CESEnum_MgrType
         Dim roleId As Integer = 0
         Dim deptId As Integer = 0
         Dim userId As Integer = 0
 
         Try
             If rdoSuperRole.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_SUPER
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_SUPER
             ElseIf rdoNoSuper.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER
             ElseIf rdoThisRole.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE
                 roleId = selRole.Items.Item(selRole.SelectedIndex).Value
 
                 If hidSuperDeptId.Value = "" Then
@@ -711,7 +711,7 @@ nextLoop:
                     deptId = hidSuperDeptId.Value
                 End If
             ElseIf rdoPerson.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_USER
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_USER
                 userId = selUser.Items.Item(selUser.SelectedIndex).Value
             End If
 
@@ -734,7 +734,7 @@ nextLoop:
     End Sub
     Protected Sub showRoleDep()
         Dim oUser As New ESUser
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
         Dim i, j As Integer
 
         Try

@@ -41,6 +41,35 @@ Namespace ESWeb10.Excel
 
         chChartTypeRadarLine = 34
         chChartTypeRadarLineMarkers = 35
+        ' The same chart types under the names the chart code uses.
+        owcChartArea = chChartTypeArea
+        owcChartAreaStacked = chChartTypeAreaStacked
+        owcChartAreaStacked100 = chChartTypeAreaStacked100
+        owcChartBarClustered = chChartTypeBarClustered
+        owcChartBarStacked = chChartTypeBarStacked
+        owcChartBarStacked100 = chChartTypeBarStacked100
+        owcChartBubble = chChartTypeBubble
+        owcChartColumnClustered = chChartTypeColumnClustered
+        owcChartColumnStacked = chChartTypeColumnStacked
+        owcChartColumnStacked100 = chChartTypeColumnStacked100
+        owcChartDoughnut = chChartTypeDoughnut
+        owcChartDoughnutExploded = chChartTypeDoughnutExploded
+        owcChartLine = chChartTypeLine
+        owcChartLineMarkers = chChartTypeLineMarkers
+        owcChartLineStacked = chChartTypeLineStacked
+        owcChartLineStacked100 = chChartTypeLineStacked100
+        owcChartPie = chChartTypePie
+        owcChartStockHLC = chChartTypeStockHLC
+        owcChartStockOHLC = chChartTypeStockOHLC
+        owcChartLineMarkersStacked = chChartTypeLineStackedMarkers
+        owcChartLineMarkersStacked100 = chChartTypeLineStacked100Markers
+        owcChartRadar = chChartTypeRadarLine
+        owcChartRadarMarkers = chChartTypeRadarLineMarkers
+        owcChartXYScatter = chChartTypeScatterMarkers
+        owcChartXYScatterLines = chChartTypeScatterLineMarkers
+        owcChartXYScatterLinesNoMarkers = chChartTypeScatterLine
+        owcChartXYScatterSmooth = chChartTypeScatterSmoothLineMarkers
+        owcChartXYScatterSmoothNoMarkers = chChartTypeScatterSmoothLine
 
     End Enum
 #End Region

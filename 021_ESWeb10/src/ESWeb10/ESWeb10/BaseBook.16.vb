@@ -14,15 +14,7 @@ Partial Public Class BaseBook
     Public moArrV As ArrayList '所有sheet的values内容
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhResult As Hashtable
-#End If
-#End If
-#End If
-#End If
 #End If
     Private DhDSLOYbDl As ErrInfo      '错误
     Private UdiSM0F8q5 As connInfo ''连接参数

@@ -18,17 +18,9 @@ Namespace ESWeb10.ESWeb10
             m_sb = New StringBuilder
         End Sub
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Clear()
             m_sb = New StringBuilder
         End Sub
-#End If
-#End If
-#End If
-#End If
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Append(ByVal s As String, Optional ByVal isEnd As Boolean = false, Optional ByVal NewLine As Boolean = True)

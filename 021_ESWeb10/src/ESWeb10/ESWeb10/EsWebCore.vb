@@ -327,17 +327,9 @@ Partial Public Class EsWebCore
     End Sub
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SaveBookToSession(ByRef page As Page, ByRef paraBaseBook As BaseBook)
         Call SaveBookToSession(page.Session, paraBaseBook)
     End Sub
-#End If
-#End If
-#End If
-#End If
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SaveBookToSession(ByRef session As System.Web.SessionState.HttpSessionState, ByRef moBaseBook As BaseBook)
@@ -424,17 +416,9 @@ KeepSt:
     ''' 签入所有更新过程中解决的表单
     ''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInAtLeave(ByVal page As Page, ByVal bookKey As String, Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False)
         checkInAtLeave(page.Session, bookKey, removeBookDataFromSession, isLastKK)
     End Sub
-#End If
-#End If
-#End If
-#End If
 #End If
 
     ''' <summary>
@@ -466,17 +450,9 @@ KeepSt:
 #End If
 
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub DoRemoveBookDataFromSession(ByVal page As Page, ByRef hBookDatas As Hashtable, ByVal bookKey As String)
         DoRemoveBookDataFromSession(page.Session, hBookDatas, bookKey)
     End Sub
-#End If
-#End If
-#End If
-#End If
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub DoRemoveBookDataFromSession(ByVal session As System.Web.SessionState.HttpSessionState, ByRef hBookDatas As Hashtable, ByVal bookKey As String)

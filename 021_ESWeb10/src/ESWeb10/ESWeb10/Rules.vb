@@ -84,19 +84,11 @@ Partial Public Class Rules
 #End If
 
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
-#End If
-#End If
-#End If
-#End If
 #End If
 
 
@@ -951,10 +943,6 @@ NextRule:
     ''' <param name="appHides"></param>
     ''' <remarks></remarks>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetQryRules(ByRef oRules As cRuleQrys, ByRef ruleIds As String, op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "",
                                   Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
         'select * from rules where markdeletedtime is null 
@@ -982,10 +970,6 @@ NextRule:
             End If
         Next
     End Sub
-#End If
-#End If
-#End If
-#End If
 #End If
 
     ''' <summary>

@@ -13,15 +13,7 @@ Partial Public Class BaseBook
     ''' </summary>
     ''' <remarks></remarks>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As ArrayList
-#End If
-#End If
-#End If
-#End If
 #End If
 
     ''' <summary>
@@ -29,15 +21,7 @@ Partial Public Class BaseBook
     ''' </summary>
     ''' <remarks></remarks>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
-#End If
-#End If
-#End If
-#End If
 #End If
 
     Private m_udtErrInfo As ErrInfo

@@ -68,19 +68,11 @@ Partial Public Class Field
         Return str Is Nothing Or str.Length = 0
     End Function
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property tabId() As Integer
         Get
             Return m_tabId
         End Get
     End Property
-#End If
-#End If
-#End If
-#End If
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     ReadOnly Property parentTable() As Table
@@ -564,10 +556,6 @@ reDeclare:
     End Sub
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function GetFld(ByVal rtfId As Integer) As xlField
         Dim s_rfd_localName As String
 
@@ -575,10 +563,6 @@ reDeclare:
         s_rfd_localName = "FLD" & rtfId
         Return GetFld(s_rfd_localName)
     End Function
-#End If
-#End If
-#End If
-#End If
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ExistsFld(ByVal rtfId As Integer, Optional ByRef rttId As Integer = 0) As Boolean
