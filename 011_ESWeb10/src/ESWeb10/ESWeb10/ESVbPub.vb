@@ -94,7 +94,7 @@ Public Class ESVbPub
         publicCls.ReturnStr(thisConn, page) '处理退单的问题
     End Sub
     Public Shared Function GetAgentUsers(ByRef thisConn As connInfo) As String
-        Dim objESAgentSetRepo As New CLDBCalReposityWeb.CLDB_Cal.ESAgentSetRepo
+        Dim objESAgentSetRepo As New ESAgentSetRepo
         objESAgentSetRepo.Connect(thisConn.m_stateForEsCore3, "", "")
         ' The string stays empty when GetClients sets nothing.
         Dim retStr As String = ""
@@ -112,7 +112,7 @@ Public Class ESVbPub
             Return True
         End If
 
-        Dim m1 As New CLDB_Cal.cESM
+        Dim m1 As New cESM
         m1.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         If Not m1.GetBenchTmpTable(tabs, rtId, thisConn.m_stateForEsCore3.loginInfo.userId, tId) Then
             ' Subtracting vbObjectError turns the error back into the component's own number.

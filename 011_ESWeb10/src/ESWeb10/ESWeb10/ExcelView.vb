@@ -367,7 +367,7 @@ Partial Public Class ExcelView
 
     Shared Function GetPicFileToLocal(ByVal sPicNo As String, ByVal thisConn As connInfo, Optional ByRef path As String = "", Optional ByVal picOrLink As Integer = 1) As String
         Dim f As String = ""
-        Dim m As CLDBM.cESM = New CLDBM.cESM()
+        Dim m As cESM = New cESM()
         m.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         path = m.picToLocal(sPicNo, picOrLink)
         If m.ErrNumber <> 0 Then

@@ -84,7 +84,7 @@ Partial Public Class FileUpload
         If oHme IsNot Nothing Then
             With oHme
                 If Not .CheckFileLimit(File1.PostedFile.ContentLength, IIf(msOpType = "InsertFile" AndAlso lBt = 7, "Link", "pic"), fld.FileSizeLimit) Then
-                    msg = CType(oHme, ESCoreNet.ESBaseObj).ErrDescription
+                    msg = CType(oHme, ESBaseObj).ErrDescription
                     Return False
                 End If
             End With
@@ -299,7 +299,7 @@ Partial Public Class FileUpload
             Dim bRepo = New ESStd2dBarCodeRepo
             bRepo.Connect(thisConn.m_stateForEsCore3, "", "")
             one2dbar = bRepo.GetOne(oFld.StdId)
-            If CType(bRepo, ESCoreNet.ESBaseObj).ErrNumber <> 0 Then Return Nothing
+            If CType(bRepo, ESBaseObj).ErrNumber <> 0 Then Return Nothing
             spl = Split(sValue, one2dbar.SplitChars)
             Dim cnt As Long = oFld.FldIdBinds.Count, i As Long
             Dim tmpCellValue As Integer = UBound(spl) + 1

@@ -142,7 +142,7 @@ Partial Public Class RequestUrl_applyRules
                     Next
                 End If
 
-                Dim rulesEngine As New ESCal3.Rules
+                Dim rulesEngine As New Rules
                 If manualRules <> "" Then
                     ' needRequestOp and expandWholeRow are not assigned anywhere else in this
                     ' page.
@@ -161,7 +161,7 @@ Partial Public Class RequestUrl_applyRules
                     Dim rcFilePath As String = Server.MapPath("../chart") & "/" & thisConn.m_stateForEsCore3.loginInfo.sesId
                     Dim rcOpenIds As String = ""
                     Dim tpRoot As XmlElement = Nothing
-                    Dim webBook As ESCalCln10.WebBook = New ESCalCln10.WebBook(thisConn, thisConn.localDba)
+                    Dim webBook As WebBook = New WebBook(thisConn, thisConn.localDba)
                     webBook.MakeTpRoot(tpRoot, moBaseBook.BookProp)
 
                     moBaseBook.moTpRootOld = tpRoot
@@ -177,7 +177,7 @@ Partial Public Class RequestUrl_applyRules
                         Exit Try
                     End If
 
-                    rulesEngine = New ESCal3.Rules
+                    rulesEngine = New Rules
                     If Not rulesEngine.ExecURule(dynRules, dynRuleAxis, thisConn, mRm, moBaseBook, openIds, rcFileName) Then
                         moBaseBook.DeleteRcFile(rcFilePath)
                         miErrNum = rulesEngine.errNumber

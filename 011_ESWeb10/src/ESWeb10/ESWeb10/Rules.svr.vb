@@ -521,13 +521,13 @@ skipTheRule:
 
             oRule.GetInfo(sFldList, fillOp, sClearFlds, existingCol, delRows, fillNotMatchedData, sFillAutoIdFlds, sFillFixedValueFldList)
 
-            Dim oDestTab As cTabSet.xlTable = m_oTabs.item(oRule.DestTabLocalName)
+            Dim oDestTab As xlTable = m_oTabs.item(oRule.DestTabLocalName)
 
             ' A cross table keeps its data in table "T" & tabId & "_0". With IfClearDataFld, all
             ' of that table's fields are cleared from lStartR.
             If oDestTab.IsCross Then
                 If oRule.FillManner.IfClearDataFld Then
-                    Dim sCrossDataTab As cTabSet.xlTable = m_oTabs.item("T" & oDestTab.tabId & "_0")
+                    Dim sCrossDataTab As xlTable = m_oTabs.item("T" & oDestTab.tabId & "_0")
                     moBaseBook.Rule_clearFlds(hFldCleared, sCrossDataTab, sCrossDataTab.fldsList, fillOp, False, Nothing, lStartR, oDestTab.Style, False, "")
                 End If
 

@@ -40,7 +40,7 @@ Partial Public Class SelGrid
     ''添加一个procedure,显示部门下的用户
     Private Sub showDeptUsers()
         Dim i As Integer
-        Dim objUsers As New ESCore3.ESUsers
+        Dim objUsers As New ESUsers
         Dim objUser As ESUser
         Dim t As String = ViewState("ids")
 
@@ -83,7 +83,7 @@ Partial Public Class SelGrid
     End Sub
     Private Sub showRoleUsers()
         Dim i As Integer, j As Integer, selDeptId As Integer
-        Dim objUsers As ESCore3.ESUsers
+        Dim objUsers As ESUsers
         Dim objUser As ESUser
         Dim DeptIds() As Object
         Dim ids As String = ViewState("ids")

@@ -335,7 +335,7 @@ Partial Public Class Appfunc_dataQuery
 
         Dim lRecordNum As Integer = 0
 
-        Dim oGetData As New CLDBCommon.cGetData
+        Dim oGetData As New cGetData
         oGetData.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
 
         Rs = oGetData.GetData(tab0.RtId, m_oTabsNew, tab0.Name, lRecordNum, _
@@ -373,7 +373,7 @@ Partial Public Class Appfunc_dataQuery
         ' bCanRead is filled only when export is enabled. Otherwise it stays False, and the
         ' checkbox column and export controls are hidden.
         If Me.mbCanExport Then
-            Dim cACMgr As New CLDBCommon.cACMgr
+            Dim cACMgr As New cACMgr
             cACMgr.Connect(thisConn.m_stateForEsCore3, "", "")
             cACMgr.UserTmpAcl(thisConn.m_stateForEsCore3.loginInfo.userId, CStr(Session("repref")), bCanRead, bCanDel, False, False)
         End If
@@ -963,7 +963,7 @@ NoData:
 
         sShowField = ""
         sLlkCols = ""
-        Dim oGetData As New CLDBCommon.cGetData
+        Dim oGetData As New cGetData
         oGetData.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         Dim lGetAll As Integer
         Dim lPageSize As Integer = thisstyle.pageSize

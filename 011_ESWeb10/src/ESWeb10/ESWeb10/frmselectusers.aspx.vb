@@ -133,8 +133,8 @@ Public Class frmSelectUserS
         hidisShowChecked.Value = IIf(ViewState("isShowChecked"), 1, 0)
     End Sub
     Private Sub showData()
-        Dim oUsers As New ESDm.ESUsers
-        Dim oUserRepo As New ESDm.Security.ESUserRepo
+        Dim oUsers As New ESUsers
+        Dim oUserRepo As New ESUserRepo
         Try
             oUserRepo.Connect(thisConn.m_stateForEsCore3, "", "")
             Dim lRootDeptId As Integer = 0
@@ -142,9 +142,9 @@ Public Class frmSelectUserS
             ' A rootDeptId of 0 means none was given, so the department with key "_root" is used
             ' instead.
             If ViewState("rootDeptId") = 0 Then
-                Dim oDeptRepo As New ESDm.Security.ESDeptRepo
+                Dim oDeptRepo As New ESDeptRepo
                 oDeptRepo.Connect(thisConn.m_stateForEsCore3, "", "")
-                Dim oRoot As ESDm.ESDept = oDeptRepo.GetOne("_root")
+                Dim oRoot As ESDept = oDeptRepo.GetOne("_root")
                 lRootDeptId = oRoot.Id
 
             Else
@@ -246,7 +246,7 @@ Public Class frmSelectUserS
         Dim oDictDept As New Hashtable
 
         Try
-            Dim oHomeRepo As New esdm.ESHomeRepo()
+            Dim oHomeRepo As New ESHomeRepo()
             Dim oDeptRepo As New ESDeptRepo()
             oHomeRepo.Connect(thisConn.m_stateForEsCore3, "", "")
             oDeptRepo.Connect(thisConn.m_stateForEsCore3, "", "")

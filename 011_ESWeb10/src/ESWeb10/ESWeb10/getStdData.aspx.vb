@@ -51,7 +51,7 @@ Public Class getStdData
             
             Dim stdRp As New ESStdDropdownRepo()
             stdRp.Connect(thisConn.m_stateForEsCore3)
-            Dim stdObj As ESBasemgr.ESStdDropdown = stdRp.GetOne(iStdId)
+            Dim stdObj As ESStdDropdown = stdRp.GetOne(iStdId)
             If stdRp.ErrNumber <> 0 Then
                 Throw New Exception(stdRp.ErrDescription)
             End If

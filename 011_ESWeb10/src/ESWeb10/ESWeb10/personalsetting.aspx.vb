@@ -57,7 +57,7 @@ Public Class personalSetting
     ''' fails and False is returned.
     ''' </summary>
     Private Function SetUserOption() As Boolean
-        Dim oUserRepo As New esdm.Security.ESUserRepo
+        Dim oUserRepo As New ESUserRepo
         oUserRepo.Connect(thisConn.m_stateForEsCore3, "", "")
 
         oUserRepo.SetOption(thisConn.m_oUserOption, thisConn.m_stateForEsCore3.loginInfo.userId)

@@ -24,8 +24,8 @@ Public Class qryOpenLink
         If String.IsNullOrEmpty(fldName) Then
             Return
         End If
-        Dim oFlds As ESCore3.cESQryFlds = Nothing
-        Dim oQryF As ESCore3.cESQryFld = Nothing
+        Dim oFlds As cESQryFlds = Nothing
+        Dim oQryF As cESQryFld = Nothing
         Dim oFR As New ESQryRepo
 
         Dim sLinkPara As String = ""
@@ -38,7 +38,7 @@ Public Class qryOpenLink
         Dim i As Integer, j As Integer
         Dim iitemcount As Integer = -1
         Dim oFldId As Integer
-        Dim oFld As ESCore3.cESQryFld
+        Dim oFld As cESQryFld
         Dim args() As Object
         Dim linkRtId As String = ""
         Dim oLink As cQryFldLink = Nothing

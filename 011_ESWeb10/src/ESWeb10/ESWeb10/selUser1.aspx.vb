@@ -182,14 +182,14 @@ Partial Public Class selUser1
 
     Private Sub SelRole()
         Dim oHash As New Hashtable
-        Dim colRoles As ESCore3.ESRoles
+        Dim colRoles As ESRoles
 
         Try
             ' The department filter is filled before the roles are loaded.
             BuildCboDept()
             colRoles = ESCore3.SimpleQry.GetRoles(thisConn.m_stateForEsCore3, ViewState("Roles"))
             If colRoles.Count = 0 Then Exit Sub
-            Dim objRole As ESCore3.ESRole
+            Dim objRole As ESRole
             Dim newNode As TreeNodeEx
             tvTreeView.Nodes.Clear()
             For i As Integer = 0 To colRoles.Count - 1
@@ -212,7 +212,7 @@ Partial Public Class selUser1
         End Try
     End Sub
     Private Sub BuildCboDept()
-        Dim colDepts As New ESCore3.ESDepts
+        Dim colDepts As New ESDepts
         Dim i As Integer
         Try
             colDepts = ESCore3.SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))

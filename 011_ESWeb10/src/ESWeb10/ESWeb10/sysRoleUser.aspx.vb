@@ -42,9 +42,9 @@ Public Class sysRoleUser
         Dim lUserList As ESUsers
         lUserList = New ESUsers
 
-        Dim oHome As New ESCore.ESHome()
-        Dim oUserRepo As New ESCore.ESUserRepo()
-        Dim oHomeRepo As New ESCore.ESHomeRepo()
+        Dim oHome As New ESHome()
+        Dim oUserRepo As New ESUserRepo()
+        Dim oHomeRepo As New ESHomeRepo()
 
         Dim roleUser As ESUser
         Dim userRow As DataRow

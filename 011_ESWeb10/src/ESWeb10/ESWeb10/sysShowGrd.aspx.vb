@@ -206,10 +206,10 @@ Public Class sysShowGrd
     Private Sub BuildGrdDepts(ByVal sCurPage As String, ByVal sSorExp As String)
         Dim idx As Integer
         Dim dept As ESDept = New ESDept
-        Dim depts As ESDepts = New ESCore3.ESDepts
+        Dim depts As ESDepts = New ESDepts
         Dim row As DataRow
         Dim t As DataTable = New DataTable
-        Dim home As ESCore3.ESHome = New ESHome
+        Dim home As ESHome = New ESHome
         Dim localDeptId As Integer = 0
         Dim oDepts As ESDeptRepo = New ESDeptRepo()
         Dim oHomeRepo As ESHomeRepo = New ESHomeRepo()

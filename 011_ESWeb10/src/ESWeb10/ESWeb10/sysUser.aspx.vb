@@ -103,14 +103,14 @@ Public Class sysUser
         selUser.Disabled = Not rdoPerson.Checked
     End Sub
     Private Sub BuildRoles()
-        Dim oRoles As New ESCore3.ESRoles
-        Dim oRole As ESCore3.ESRole
+        Dim oRoles As New ESRoles
+        Dim oRole As ESRole
         Dim i As Integer
         Dim oRow As DataRow
         Dim oDt As New DataTable
         Dim oDv As DataView
         Dim oListItem As ListItem
-        Dim repo As New ESCore3.ESRoleRepo
+        Dim repo As New ESRoleRepo
 
         Try
             repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -181,7 +181,7 @@ nextLoop:
         End If
     End Sub
     Private Sub BuildSuperUsers()
-        Dim oUsers As New ESCore3.ESUsers
+        Dim oUsers As New ESUsers
         Dim oUser As ESUser
         Dim oListItem As ListItem
         Dim i, userId As Integer
@@ -230,8 +230,8 @@ nextLoop:
     End Sub
     Private Sub showData()
         Dim oUser As New ESUser
-        Dim oHome As New ESCore3.ESHome
-        Dim oHomeRepo As New ESCore3.ESHomeRepo
+        Dim oHome As New ESHome
+        Dim oHomeRepo As New ESHomeRepo
         Dim repo As New ESUserRepo
         Dim isBuiltInUser As Boolean = False
 
@@ -371,7 +371,7 @@ nextLoop:
             Next
 
             Dim oDept As New ESDept
-            Dim repoDept As New ESCore3.ESDeptRepo
+            Dim repoDept As New ESDeptRepo
 
             Try
                 repoDept.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -439,7 +439,7 @@ nextLoop:
     End Sub
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOk.Click
         Dim userRepo As New ESUserRepo
-        Dim deptRepo As New ESCore3.ESDeptRepo
+        Dim deptRepo As New ESDeptRepo
         Dim oUser As New ESUser
         Dim oDept As New ESDept
         Dim errDesc As String
@@ -529,15 +529,15 @@ nextLoop:
                 Exit Sub
             End If
 
-            Dim oRoles As New ESCore3.ESUserRoles
-            Dim oUserRole As ESCore3.ESUserRole
+            Dim oRoles As New ESUserRoles
+            Dim oUserRole As ESUserRole
             Dim i As Integer
             Dim id As Integer = 0
 
             Try
                 For i = 0 To grd.Items.Count - 1
                     If CType(grd.Items(i).Cells(0).Controls(1), HtmlInputCheckBox).Checked Then
-                        oUserRole = New ESCore3.ESUserRole
+                        oUserRole = New ESUserRole
                         With oUserRole
                             .UserId = oUser.Id
                             .RoleId = grd.Items(i).Cells(1).Text

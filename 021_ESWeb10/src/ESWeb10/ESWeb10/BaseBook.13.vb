@@ -399,8 +399,8 @@ Namespace ESWeb10.ESWeb10
             ' has already been loaded.
             If VdVSf7VBOK IsNot Nothing Then Exit Sub
             '首先载入和工作簿有关的所有触发规则信息
-            Dim rtFilter As CESCoreWSFace.CESType_FilterRule
-            rtFilter = New CESCoreWSFace.CESType_FilterRule
+            Dim rtFilter As CESType_FilterRule
+            rtFilter = New CESType_FilterRule
             rtFilter.rtIds = Me.sgWSKCfx6A.RtId
             rtFilter.RuleType = CStr(xlFormulaType_FsOtherRule0Tr)
             ' The workflow filter is applied only for a positive wftId. Otherwise rules for all
@@ -410,7 +410,7 @@ Namespace ESWeb10.ESWeb10
 
             ' A fresh filter is built so that RuleType and Op from the first query do not carry
             ' over.
-            rtFilter = New CESCoreWSFace.CESType_FilterRule
+            rtFilter = New CESType_FilterRule
             rtFilter.rtIds = Me.sgWSKCfx6A.RtId
             rtFilter.RuleType = CStr(CESCoreWSFace.CESEnum_RuleType.esRuleInsDetailRule3)
             rtFilter.Op = CStr(CESCoreWSFace.CESEnum_RuleIDRtOp_Ins)

@@ -334,10 +334,10 @@ Partial Public Class EsPopList
 	''' the load goes on.
 	''' </summary>
 	Private Sub LoadTreeData(ByVal dgId As Integer)
-		Dim params As ES.CLDBCommon.cESParams = New ES.CLDBCommon.cESParams
+		Dim params As cESParams = New cESParams
 		Dim tmpDB As CLDBCommon.IDBAccessor
 		Dim rsTree As CLDBCommon.IESRecordset
-		Dim treeStd As ESBase.ESStdTree
+		Dim treeStd As ESStdTree
 		Dim recCount As Integer
 
 		treeStd = m_stdTreeRepo.GetOne(dgId)
@@ -383,7 +383,7 @@ Partial Public Class EsPopList
 		If EnsureStdList() = False Then Return False
 
 		'基本逻辑：如果条件没有定义或者标准不接受服务器的过滤定义(DotNetSP)，则使用客户端的定义
-		Dim rtFld As ESBase.ESRtField = m_rtField
+		Dim rtFld As ESRtField = m_rtField
 		Dim fldStd As ESRtFldStd
 		If m_rtField.StdType = ESBase.ESCONST.g_CJ_StdType Then
 			For Each fldStd In m_rtField.FldStdList

@@ -537,7 +537,7 @@ Partial Public Class WebBook
         Dim myfieldid As String
         Dim t As ESRtTable
         Dim mystdspec As String
-        Dim myfldstd As ESMetaObj.ESRtFldStd
+        Dim myfldstd As ESRtFldStd
         Using rdo
             Do While Not rdo.eof
                 mytableid = CStr(rdo.fields(0))
@@ -1482,7 +1482,7 @@ Partial Public Class WebBook
                 f = myTable.Fields.Item(fldNode.GetAttribute("fieldid"))
                 fFldStds = f.FldStdList
                 For i = 0 To fFldStds.Count - 1
-                    Dim fldStd As ESMetaObj.ESRtFldStd
+                    Dim fldStd As ESRtFldStd
                     fldStd = fFldStds.Item(i)
                     If Not String.IsNullOrEmpty(fldStd.StdFilterSpec) Then
                         XMLStdFilterSpec(fldStd.StdFilterSpec, fldNode)
@@ -1490,7 +1490,7 @@ Partial Public Class WebBook
                     fldStd = Nothing
                 Next i
                 For i = 0 To fFldStds.Count - 1
-                    Dim fldStd As ESMetaObj.ESRtFldStd
+                    Dim fldStd As ESRtFldStd
                     fldStd = fFldStds.Item(i)
                     ' stdname is overwritten on each pass, so the node ends with the last
                     ' standard's name. Tree parameters are still computed once per standard.
@@ -1531,7 +1531,7 @@ Partial Public Class WebBook
             Dim myTpField As ES.Field
             Dim myESRtField As ESRtField
             Dim thisTable As ESRtTable
-            Dim thisStd As ESMetaObj.ESRtFldStd
+            Dim thisStd As ESRtFldStd
             Dim isStdnomatch As Boolean
             str2 = tpara.Split(",")
 
