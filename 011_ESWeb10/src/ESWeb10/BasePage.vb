@@ -37,9 +37,9 @@ Namespace ESWeb10
                         defCulture = Request.UserLanguages(0).Replace("_", "-")
                     End If
                 End If
-                Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(defCulture)
+                Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(defCulture)
             Catch
-                Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(CStr(WebPubFunc.GetSettings("DefaultCulture", Nothing)))
+                Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(CStr(WebPubFunc.GetSettings("DefaultCulture", Nothing)))
             End Try
             Threading.Thread.CurrentThread.CurrentUICulture = Threading.Thread.CurrentThread.CurrentCulture
         End Sub

@@ -124,7 +124,7 @@ Namespace ESWeb10.ESWeb10
                     m_oTabs = rtTabRepo.GetAll(thisBook.RtId, True, False, False)
                 Else
                     ' With KK the tables are read from the local database.
-                    m_oTabs = rtTabRepo.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(thisConn.localDBKey, ""), ESCalCln10.CESEnum_TabStyle.Tab_Free, False)
+                    m_oTabs = rtTabRepo.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(thisConn.localDBKey, ""), ESCalCln10.CESEnum_TabStyle.Tab_Free, False)
                 End If
                 For Each rtTab In m_oTabs
                     m_oF = rtTab.Fields.Item("F" & msRtfId)

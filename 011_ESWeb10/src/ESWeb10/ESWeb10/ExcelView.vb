@@ -257,7 +257,7 @@ Partial Public Class ExcelView
             hrefT &= "javascript:fileview("""
         End If
         Dim src As String = oCell("src")
-        If Configuration.ConfigurationManager.AppSettings("LinkURLEncode") Is Nothing OrElse Configuration.ConfigurationManager.AppSettings("LinkURLEncode") = "1" Then
+        If System.Configuration.ConfigurationManager.AppSettings("LinkURLEncode") Is Nothing OrElse System.Configuration.ConfigurationManager.AppSettings("LinkURLEncode") = "1" Then
             hrefT &= "../chart/" & page.Server.UrlPathEncode(src.Substring(Len("../chart/")))
         Else
             hrefT &= src
@@ -396,7 +396,7 @@ Partial Public Class ExcelView
         Dim localPath As String = ""
         Dim sImgNo As String
 
-        Dim thisDba As CLDBCommon.IDBAccessor = CLDBCommon.DBHelper.CreateDba2Local(thisConn.localDBKey, "")
+        Dim thisDba As CLDBCommon.IDBAccessor = DBHelper.CreateDba2Local(thisConn.localDBKey, "")
         While (enumT.MoveNext)
             oCellTemp = enumT.Current
             btCode = oCellTemp("bt")

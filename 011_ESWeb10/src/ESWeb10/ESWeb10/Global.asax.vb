@@ -79,7 +79,7 @@ Public Class [Global]
                 Next
             End If
 
-            ESCal3.ESCal3.EsWebCore.TerminateSession(thisConn)
+            EsWebCore.TerminateSession(thisConn)
 
         End If
     End Sub

@@ -81,7 +81,7 @@ Partial Public Class selUser1
         Dim colDepts As New ESDepts
         Try
             ''获取最上级部门
-            colDepts = ESCore3.SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
+            colDepts = SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
             If colDepts.Count = 0 Then
                 Exit Sub
             End If
@@ -187,7 +187,7 @@ Partial Public Class selUser1
         Try
             ' The department filter is filled before the roles are loaded.
             BuildCboDept()
-            colRoles = ESCore3.SimpleQry.GetRoles(thisConn.m_stateForEsCore3, ViewState("Roles"))
+            colRoles = SimpleQry.GetRoles(thisConn.m_stateForEsCore3, ViewState("Roles"))
             If colRoles.Count = 0 Then Exit Sub
             Dim objRole As ESRole
             Dim newNode As TreeNodeEx
@@ -215,7 +215,7 @@ Partial Public Class selUser1
         Dim colDepts As New ESDepts
         Dim i As Integer
         Try
-            colDepts = ESCore3.SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
+            colDepts = SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
 
             If colDepts.Count = 0 Then Exit Sub
 

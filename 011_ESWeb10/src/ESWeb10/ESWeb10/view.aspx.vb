@@ -8,7 +8,7 @@ Imports System.Math
 Imports ADODB
 Imports ESWeb10.publicCls
 Imports ESWeb10.Pubfunc
-Imports ESCal3.ESVbPub
+Imports ESVbPub
 Imports CLDBCommon
 Imports System.Web.UI
 Imports System.Xml
@@ -571,7 +571,7 @@ Namespace ESWeb10.ESWeb10
             panelMain.Controls.Add(dgGrid)
 
             Dim sTmpHiddenCols As String = sFilter
-            sTmpHiddenCols = ESCal3.ESVbPub.GetHiddenColsNew(rs, Nothing, sTmpHiddenCols, False, 0)
+            sTmpHiddenCols = ESVbPub.GetHiddenColsNew(rs, Nothing, sTmpHiddenCols, False, 0)
             If sTmpHiddenCols.Length > 0 Then
                 ESVbPub.setGridHiddenCols(dgGrid, sTmpHiddenCols, 0, False)
             End If
@@ -593,7 +593,7 @@ Namespace ESWeb10.ESWeb10
             Try
                 ' colIndex is kept in ViewState and restored on postback, so its type has to stay
                 ' serializable.
-                sCol = ESCal3.ESVbPub.GetHiddenColsNew(rs, colIndex, hiddenCols, True, lRecordNum)
+                sCol = ESVbPub.GetHiddenColsNew(rs, colIndex, hiddenCols, True, lRecordNum)
 
                 Me.ViewState("thisColIndex") = colIndex
                 Me.thisColIndex = colIndex
@@ -731,7 +731,7 @@ Namespace ESWeb10.ESWeb10
             End If
             '隐藏列
             If sCol.Length > 0 Then
-                ESCal3.ESVbPub.setGridHiddenCols(g, sCol, 0, False)
+                ESVbPub.setGridHiddenCols(g, sCol, 0, False)
             End If
 
         End Sub

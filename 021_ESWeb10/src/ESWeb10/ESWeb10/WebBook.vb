@@ -95,7 +95,7 @@ Partial Public Class WebBook
 
     Private Sub ConnectDB()
         '加载外部库相关配置
-        m_DBAccessor = CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, "")
+        m_DBAccessor = DBHelper.CreateDba2Local(m_conn.localDBKey, "")
         m_ESM.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
 
     End Sub
@@ -393,7 +393,7 @@ Partial Public Class WebBook
             m_newall = New ESRtTables
             myall = New ESRtTableRepo()
             Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
-            m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
+            m_newall = myall.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
 
             myrules = New cRuleQryRepo()
             Call myrules.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
@@ -1095,7 +1095,7 @@ Partial Public Class WebBook
         m_newall = New ESRtTables
         Dim myall As New ESRtTableRepo()
         Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
-        m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
+        m_newall = myall.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
 
         '表单辅助工具特殊处理 
         If m_newall.Count = 0 AndAlso maMenus.ContainsValue("displaynone") Then
