@@ -86,7 +86,8 @@ namespace CommonLib
     {
         eDataInServerDB = 1,       // 服务器端数据库
         eDataInCommandList = 2,   // 命令列表临时数据文件
-        eDataInLocalDB = 3     // 本机数据库
+        eDataInLocalDB = 3,     // 本机数据库
+        MainDb = eDataInServerDB,
     }
 
     public enum Enum_DataRef_ObjType

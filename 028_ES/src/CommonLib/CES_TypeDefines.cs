@@ -65,7 +65,8 @@ namespace CommonLib
     {
         opUnknown=0,
         opOperator,
-        opDisplay
+        opDisplay,
+        ChgCol = opOperator,
     };
 #if DUPLICATE_COPY // CLDBCommon's copy (from 030) is built
     public enum CESEnum_objType  // 对象类型
@@ -90,7 +91,8 @@ namespace CommonLib
         DomainUser = 1,
         autoReg = 2
         ,
-        ldapUser = 3
+        ldapUser = 3,
+        Admin = General,
     }
 
     public struct CESType_SysVar
@@ -142,7 +144,10 @@ namespace CommonLib
         none = 0,
         waiting = 1,
         passed = 2,
-        rejected = 3
+        rejected = 3,
+        esUserRegPassed = passed,
+        esUserRegRejected = rejected,
+        esUserRegWaiting = waiting,
     }
 
     public enum CESEnum_UserFilterType
@@ -299,7 +304,18 @@ namespace CommonLib
         wiState_Open,
         wiState_Com,
         wiState_No,
-        wiState_Any                 // to-do (open) items of a user's work-item tree
+        wiState_Any,                 // to-do (open) items of a user's work-item tree
+        ALLWorkitem = wiState_Any,
+        esWiStateDone = wiState_Com,
+        esWiStateMy = wiState_Any,
+        esWiStateTodo = wiState_Open,
+        stateOpen = wiState_Open,
+        wiDone = wiState_Com,
+        wiHaveDone = wiState_Com,
+        wiStatusAll = wiState_Any,
+        wiStatusDoing = wiState_Open,
+        wiTodo = wiState_Open,
+        wimayDoing = wiState_Wait,
     }
 
     // 业务记录状态1
@@ -316,7 +332,9 @@ namespace CommonLib
         unknown = -1,
         Exclusive,                  // 先回原则上胜出
         MultiFill,                  // 多记录填写，需汇总到主表
-        parallel
+        parallel,
+        CoMustRetCoHoldOn = parallel,
+        step_not_leaveword = Exclusive,
     }
 
     public enum CESEnum_DBCheckType
@@ -408,7 +426,8 @@ namespace CommonLib
     {
         fill = 0, // 填报时流水号有更新
         Save = 1, // 保存时流水号更新
-        FldChg = 2 // 流水号涉及字段值变化后流水号更新
+        FldChg = 2, // 流水号涉及字段值变化后流水号更新
+        OnSave = Save,
     }
 
     /// <summary>
@@ -427,7 +446,11 @@ namespace CommonLib
     {
         kUseTypeUnknow = 0,
         kUseTypeIsEncode = 1,
-        kUseTypeIsDecode = 2
+        kUseTypeIsDecode = 2,
+        CalculateChar = kUseTypeIsEncode,
+        DataEncry = kUseTypeIsEncode,
+        UserSelect = kUseTypeUnknow,
+        kUseTypeOf2dBarcode_Write = kUseTypeIsEncode,
     }
 
     /// <summary>

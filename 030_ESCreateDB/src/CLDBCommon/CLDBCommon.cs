@@ -25,6 +25,11 @@ namespace CLDBCommon
         Service = 5,
 
         MiviBex = 6,
+        AppNo_SaCon = SysConsole,
+        ES = ExcelClient,
+        ES_AppNo_Web = Web,
+        EsGv = MiviBex,
+        Report = Web,
     }
 
     public enum CESEnum_CompOp
@@ -65,7 +70,8 @@ namespace CLDBCommon
         esopRuleMessageApply = 11, //工作流内控消息 
         esopImMsg = 12, //内部即时消息转发
         esopFw = 13, //防误触创建主文档消息通知申请者
-
+        Login = esopLogin,
+        Schedule_change = esopSchChange,
     }
 
     //枚举即时访问结果消息类型
@@ -120,7 +126,9 @@ namespace CLDBCommon
         smartRmd = 22, //AI智能推荐
 
         taskExecErr = 23, //定时任务计划执行异常
-
+        AppfuncMsg = autoCmd,
+        TSMsg = taskExecErr,
+        WflowMsg = wfTodo,
     }
 
     //登陆校验的错误反馈消息
@@ -158,6 +166,13 @@ namespace CLDBCommon
         kloginNeedEmailVerCode, //需要邮箱验证码
         kloginEmailVerCodeErr,//邮箱验证码错误 
         kloginEmailVerCodeExpireTime,//邮箱验证码已过期
+        ELR_NeedCheckSmsCode = kloginNeedVerCode,
+        ELR_NeedInputSmsCode = kloginNeedVerCode,
+        ELR_NeedMatchFp = kLoginNeedFp,
+        ELR_SmsCodeInvalid = kloginVerCodeErr,
+        successLogin = kLoginNoError,
+        verCodeErr = kloginVerCodeErr,
+        verCodeOverdue = kloginVerCodeExpireTime,
     }
 
     //登陆方式
@@ -187,7 +202,28 @@ namespace CLDBCommon
         logWpsJsCln = 10, //wps的JS客户端登录
 
         logFs = 11,
-
+        ES_LoginType_LoginName = logESWeb,
+        LT_LocalAcct = logPC,
+        Local = logPC,
+        Log = logESWeb,
+        LoginType_WebSite = logESWeb,
+        cAccess = logUnknow,
+        cESOne = logUnknow,
+        cESRemote = logUnknow,
+        cMqFreeRefresh = logUnknow,
+        cOneLevelAuth = logUnknow,
+        cSQL = logUnknow,
+        eLtBuyer = logUnknow,
+        esLgnTpMobi = logIESWeb,
+        esLgnTpMobiOnly = logIESWeb,
+        esLgnTpWeixin = logWx,
+        esWeb = logESWeb,
+        ltGuest = logUnknow,
+        rmbStringLogin = logESWeb,
+        t_Doc = logUnknow,
+        t_Form = logUnknow,
+        t_FormTemplate = logUnknow,
+        web = logESWeb,
     }
 
     public enum CESEnum_SpecialBaseType : int
@@ -213,6 +249,9 @@ namespace CLDBCommon
         ocr = 66, //OCR
         file = 70,
         files = 71,
+        ESSBT_Link = url,
+        ESSBT_None = num,
+        ES_CASE_Link = url,
     }
 
     //基表内部变量操作，表明该变量应该根据什么进行解释
@@ -256,6 +295,23 @@ namespace CLDBCommon
         stdSignature = 10, //手写签名
         stdOCR = 11, //OCR
         stdFormControl = 12, //自定义表单
+        Barcode = std2dBarcode,
+        CodeNameStd = stdDropdown,
+        Cs_StdFromField = stdDynamic,
+        Cs_StdFromList = stdList,
+        Dropdown = stdDropdown,
+        DynamicStd = stdDynamic,
+        Fill = stdList,
+        General = unknown,
+        Mul = stdList,
+        Std = stdDropdown,
+        Tree = stdTree,
+        autoNo = stdAutoId,
+        dynamicTree = stdTree,
+        listFill = stdList,
+        localTab = stdList,
+        lookup = stdQry,
+        t_Sign = stdSignature,
     }
 
     //时间单位
@@ -275,6 +331,15 @@ namespace CLDBCommon
         /// </summary>
         tuQuarter = 8, //季度
         tuCustom = 9, //自定义
+        Day = tuDay,
+        ESSCHE_CYCLE4 = tuDay,
+        ESSCHE_CYCLE5 = tuWeek,
+        ESSCHE_CYCLE6 = tuMonth,
+        Month = tuMonth,
+        Week = tuWeek,
+        Year = tuYear,
+        min = tuMinute,
+        minute = tuMinute,
     }
 
     public enum CESEnum_UserContentType
@@ -297,6 +362,8 @@ namespace CLDBCommon
         objWord = 6,
         objDashBoard = 8,
         objMbMenu = 9,
+        BIDashBoard = objDashBoard,
+        esCustomReport = objQry,
     }
 
     public enum CESEnum_CustomErrStart

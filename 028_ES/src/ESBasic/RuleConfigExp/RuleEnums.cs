@@ -51,6 +51,10 @@ namespace ESBasic.RuleConfigExp
         eLinkToURL,
         eLinkOptionalRt,
         eLinkToNetDisk,
+        LinkOneSvsRights = eLinkToRt,
+        LinkSpecSvsRtTable = eLinkOptionalRt,
+        None = enolink,
+        NotLink = enolink,
     }
 
     public enum Enum_ListApplyTo
@@ -171,6 +175,13 @@ namespace ESBasic.RuleConfigExp
         esFillOpSetFormula,
         esFillOpMatchWith,
         esFillOpEditOption,
+        ClearFields = esFillOpSetVal,
+        DeleteValue = esFillOpSetVal,
+        MatchDisplayValue = esFillOpMatchWith,
+        clearAll = esFillOpSetVal,
+        matchOrAppendDisplayValue = esFillOpMatchWith,
+        replace_replaceAll = esFillOpSetOption,
+        replace_replaceSame = esFillOpSetOption,
     }
 
     /// <summary>
@@ -260,6 +271,11 @@ namespace ESBasic.RuleConfigExp
         eAciOper,
         eAciDgn,
         eAciUnlock,
+        caseEditor = eAciU,
+        designer = eAciDgn,
+        esCanApply = eAciC,
+        esCanRead = eAciR,
+        viewer = eAciR,
     }
 
     public enum Enum_TransType
@@ -337,6 +353,15 @@ namespace ESBasic.RuleConfigExp
         ePrint,
         eReturnWi,
         eDisabled,
+        NewBook = eFill_New,
+        ReadOnlyBook = eFill_ReadOnly,
+        esEq = eFill_New,
+        esGt = eFill_Upd,
+        esPrint = ePrint,
+        esRuleReadonly = eFill_ReadOnly,
+        esRuleUsePreSave = eFill_PreSave_upd,
+        nonNewBook = eFill_Upd,
+        tmpSaveBook = eFill_Upd_tempSaveed,
     }
 
     /// <summary>
