@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
@@ -181,6 +181,15 @@ public class CESError
     public void AppendErrMsg(string errMsg)
     {
         this.errDescription += errMsg;
+    }
+    /// <summary>Takes on the error an operation left and raises it; does nothing when the operation succeeded.</summary>
+    public void CheckExecIsOk(BribeNex.ESBaseObj obj, string location = "") { CheckExecIsOk(obj.ErrInfo, location); }
+    public void CheckExecIsOk(CESError err, string location = "") { if (err != null && err.ErrNumber != 0) CheckExecIsOk(err.ErrNumber, err.ErrDescription); }
+    public void CheckExecIsOk(int errNumber, string errDescription)
+    {
+        if (errNumber == 0) return;
+        SetError(errNumber, errDescription);
+        throw new ESCustomedException(errDescription);
     }
 }
 /// <summary>

@@ -526,7 +526,7 @@ Namespace ESWeb10.ESWeb10
             Dim oFilter As New CESType_FilterRule
             '1)实体规则
             oFilter.rtIds = thisBook.RtId
-            oFilter.RuleType = CType(CESEnum_RuleType.EntityRule, String)
+            oFilter.RuleType = CType(Enum_RuleType.eRuleNewCase, String)
             ' The workflow filter applies only when wftId is positive; otherwise the rules are not
             ' filtered by workflow.
             If thisBook.wftId > 0 Then
@@ -536,7 +536,7 @@ Namespace ESWeb10.ESWeb10
             '2)插入规则
             oFilter = New CESType_FilterRule
             oFilter.rtIds = thisBook.RtId
-            oFilter.RuleType = CType(CESEnum_RuleType.InsertRule, String)
+            oFilter.RuleType = CType(Enum_RuleType.eRuleInsDetail, String)
             ' Insert rules are limited to the ChgCol operation.
             oFilter.Op = CType(CESEnum_OpType.ChgCol, String)
             If thisBook.wftId > 0 Then

@@ -36,7 +36,7 @@ Namespace ESWeb10.ESWeb10
             Dim sSql As String
             sSql = "select rf.rttId,rf.rtfId,r.ruleId,rf.style,rf.headmark,r.AppOrder"
             sSql &= " From ES_v_rtfs rf, ES_RuleRel_Rtfs rela, ES_v_RuleQry r"
-            sSql &= " where r.rtId=? and r.ruleType=" & CESEnum_RuleType2.ObJInstance
+            sSql &= " where r.rtId=? and r.ruleType=" & Enum_RuleType.eRuleNewCase
             sSql &= " and r.op like ? "
             sSql &= " and r.ruleId=rela.ruleId and rela.rtfId=rf.rtfid "
             ' The placeholders are numbered in the order they appear in the final SQL. With a
@@ -53,7 +53,7 @@ Namespace ESWeb10.ESWeb10
             sSql &= " select rf.RttId, rf.RtfId, r.RuleId, rf.Style, rf.HeadMark, r.AppOrder"
             sSql &= " from ES_v_Rtfs rf, ES_RuleRel_Rtfs rela, ES_v_RuleInsDeta r"
             sSql &= " where r.rtId=?"
-            sSql &= " and r.ruleType=" & CESEnum_RuleType2.ObJInsDetail
+            sSql &= " and r.ruleType=" & Enum_RuleType.eRuleInsDetail
             sSql &= " and r.op like ? "
             sSql &= " and r.ruleId=rela.ruleId and rela.rtfId=rf.rtfid "
             ' Detail rules only attach to a field whose full name appears after a dot somewhere in

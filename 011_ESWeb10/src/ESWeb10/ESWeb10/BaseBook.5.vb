@@ -83,22 +83,22 @@ Partial Public Class BaseBook
         Dim h As String = v
         ' The conversion below runs after change detection, so valChged compares the raw incoming
         ' text, not the converted form.
-        Dim fldType As esDataType = f.BaseType
+        Dim fldType As ESDataTypes = f.BaseType
         If h IsNot Nothing AndAlso h.Length > 0 Then
             Select Case fldType
-                Case esDataType.ES_DATETIME, esDataType.ES_FLAG
+                Case ESDataTypes.ES_DATETIME, ESDataTypes.ES_FLAG
                 Case Else
                     ' Time values lose a literal "00:00:00", and numeric text is turned into a
                     ' time. Numeric date text is reformatted. DATETIME and FLAG values pass
                     ' through unchanged.
-                    If fldType = esDataType.ES_TIME Then
+                    If fldType = ESDataTypes.ES_TIME Then
                         If h.IndexOf("00:00:00") <> -1 Then
                             h = h.Replace("00:00:00", "")
                         End If
                     End If
-                    If fldType = esDataType.ES_TIME AndAlso IsNumeric(h) Then
+                    If fldType = ESDataTypes.ES_TIME AndAlso IsNumeric(h) Then
                         h = numToDate(h)
-                    ElseIf fldType = esDataType.ES_DATE AndAlso IsNumeric(h) Then
+                    ElseIf fldType = ESDataTypes.ES_DATE AndAlso IsNumeric(h) Then
                         h = Format(CDbl(h), "")
                     End If
             End Select

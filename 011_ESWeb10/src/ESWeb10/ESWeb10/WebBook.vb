@@ -206,7 +206,7 @@ Partial Public Class WebBook
 
         End If
         For Each qr In m_oRuleQrys
-            If Pubfunc.f_itemExists(CStr(CESEnum_RuleOp.Interval), qr.Op, ",") Then
+            If Pubfunc.f_itemExists(CStr(Enum_esRuleOp.eFill_Interval), qr.Op, ",") Then
                 RulesInterval &= qr.RuleId & ":" & qr.HInterval * IIf(qr.IntervalUnit = CESEnum_TimeUnit.min, 60, 1) & ";"
             End If
         Next
@@ -219,7 +219,7 @@ Partial Public Class WebBook
         Dim UpdRuleType As String = ""
 
         If m_oRuleQrys.Count <> 0 Then
-            Call Rules.GetQryRules(m_oRuleQrys, QryRuleIDs, CStr(CESEnum_RuleOp.Manual), QryRuleNames, UpdRuleIDs, UpdRuleNames, UpdRuleType)
+            Call Rules.GetQryRules(m_oRuleQrys, QryRuleIDs, CStr(Enum_esRuleOp.eFill_Manual), QryRuleNames, UpdRuleIDs, UpdRuleNames, UpdRuleType)
         End If
         If m_oRuleUpds.Count <> 0 Then
             Call Rules.GetQryRules(m_oRuleUpds, QryRuleIDs, CStr(4), QryRuleNames, UpdRuleIDs, UpdRuleNames, UpdRuleType)
@@ -243,7 +243,7 @@ Partial Public Class WebBook
         For i = 0 To m_oRuleQrys.Count - 1
             ' Only click-triggered query rules flagged AppMenu are offered, while every update
             ' rule flagged AppMenu is.
-            If pubfunc.f_itemExists(CStr(CESEnum_RuleOp.Click), m_oRuleQrys.Item(i).Op, ",") AndAlso m_oRuleQrys.Item(i).AppMenu Then
+            If pubfunc.f_itemExists(CStr(Enum_esRuleOp.eFill_Manual), m_oRuleQrys.Item(i).Op, ",") AndAlso m_oRuleQrys.Item(i).AppMenu Then
                 Call pubfunc.f_appItemToList(m_oRuleQrys.Item(i).RuleId, QryRuleIDs, ",", True)
                 Call pubfunc.f_appItemToList(m_oRuleQrys.Item(i).RuleName, QryRuleNames, ",", True)
                 Call pubfunc.f_appItemToList(CStr(m_oRuleQrys.Item(i).RuleType), QryRuleType, ",", False)
@@ -365,7 +365,7 @@ Partial Public Class WebBook
             RqRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
             Dim rType = New CESType_FilterRule
             rType.rtIds = thisBook.RtId
-            rType.RuleType = CStr(CESEnum_RuleType.Query)
+            rType.RuleType = CStr(Enum_RuleType.eRuleQry)
             If thisBook.wftId > 0 Then rType.wftId = thisBook.wftId
             m_oRuleQrys = RqRepo.GetAll(rType)
             If RqRepo.ErrNumber <> 0 Then
@@ -382,7 +382,7 @@ Partial Public Class WebBook
             rType = New CESType_FilterRule
             rType.rtIds = thisBook.RtId
             rType.RuleType = ""
-            rType.SuperRuleType = CInt(CESEnum_RuleType.Operation)
+            rType.SuperRuleType = CInt(Enum_RuleType.eRuleUpd)
             If thisBook.wftId > 0 Then rType.wftId = thisBook.wftId
             m_oRuleUpds = oRuleUpdRepo.GetAll(rType)
         End If

@@ -412,7 +412,7 @@ Namespace ESWeb10.ESWeb10
             ' over.
             rtFilter = New CESType_FilterRule
             rtFilter.rtIds = Me.sgWSKCfx6A.RtId
-            rtFilter.RuleType = CStr(CESCoreWSFace.CESEnum_RuleType.esRuleInsDetailRule3)
+            rtFilter.RuleType = CStr(Enum_RuleType.eRuleInsDetail)
             rtFilter.Op = CStr(CESCoreWSFace.CESEnum_RuleIDRtOp_Ins)
             If Me.sgWSKCfx6A.wftId > 0 Then rtFilter.wftId = Me.sgWSKCfx6A.wftId
             EJaSNdGJVJ = SimpleQry.GetRuleInsDetails(rtFilter, Me.UdiSM0F8q5.m_stateForEsCore3)

@@ -219,7 +219,7 @@ Partial Public Class WebBook
         If m_QueryRules.Count = 0 Then Exit Sub
         Dim m_qry As cRuleQry
         For Each m_qry In m_QueryRules
-            If Pubfunc.f_itemExists(EnumRuleOp.Interval, m_qry.Op, vbCrLf) Then
+            If Pubfunc.f_itemExists(Enum_esRuleOp.eFill_Interval, m_qry.Op, vbCrLf) Then
                 l_QueryRuleInterval &= m_qry.RuleId & ":" & m_qry.HInterval * IIf(m_qry.IntervalUnit = CESEnum_TimeUnit.minute, 60, 1) & vbCrLf
             End If
         Next m_qry
@@ -237,11 +237,11 @@ Partial Public Class WebBook
         Dim rtypes As String = ""
         Dim vars As String = ""
         If m_QueryRules.Count <> 0 Then
-            Call Rules.GetQryRules(m_QueryRules, ids, EnumRuleOp.Query, names, icos, rtypes, vars)
+            Call Rules.GetQryRules(m_QueryRules, ids, Enum_RuleType.eRuleQry, names, icos, rtypes, vars)
         End If
 
         If m_updaterules.Count <> 0 Then
-            Call Rules.GetQryRules(m_updaterules, ids, EnumRuleOp.Update, names, icos, rtypes, vars)
+            Call Rules.GetQryRules(m_updaterules, ids, Enum_RuleType.eRuleUpd, names, icos, rtypes, vars)
         End If
 
         If ids.Length = 0 Then
@@ -267,7 +267,7 @@ Partial Public Class WebBook
         Dim names As String = ""
         Dim rtypes As String = ""
         For i = 0 To m_QueryRules.Count - 1
-            If pubfunc.f_itemExists(EnumRuleOp.Query, m_QueryRules.Item(i).Op, vbCrLf) AndAlso m_QueryRules.Item(i).AppMenu Then
+            If pubfunc.f_itemExists(Enum_RuleType.eRuleQry, m_QueryRules.Item(i).Op, vbCrLf) AndAlso m_QueryRules.Item(i).AppMenu Then
                 pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleId, ids, vbCrLf, True)
                 pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleName, names, vbCrLf, True)
                 pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleType, rtypes, vbCrLf, False)
@@ -399,7 +399,7 @@ Partial Public Class WebBook
             Call myrules.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
             Dim myfltr As New CESType_FilterRule()
             myfltr.rtIds = thisBook.RtId
-            myfltr.RuleType = EnumRuleOp.Query
+            myfltr.RuleType = Enum_RuleType.eRuleQry
             If thisBook.wftId > 0 Then
                 myfltr.wftId = thisBook.wftId
             End If
