@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 
 public partial class ESUserRepo : BOSet
 {
@@ -22,5 +22,85 @@ public partial class ESUserRepo : BOSet
                 us.Add(u1.Login, u1, u1.Id);
         }
         return us;
+    }
+    /// <summary>
+    /// The users that pass every filter given (an empty or non-positive one is left out): holders of the role
+    /// roleName or roleId, of the user type uType, in the departments deptIds (with their sub-departments when
+    /// withSubDept, by ES_Dept.Path), among the ids inUserIds, in the normal state when validOnly, managed by
+    /// mgrId; keyed by lower-case login (by name when byName). Null on an error.
+    /// </summary>
+    public ESUsers GetList(string roleName, int roleId, int uType, string deptIds, bool withSubDept = false, string inUserIds = "",
+        bool validOnly = false, int mgrId = 0, bool byName = false)
+    {
+        string sql = "select u.UserId from ES_User u where 1 = 1";
+        cESParams ps = new cESParams();
+        int n = 0;
+        if (!string.IsNullOrEmpty(roleName))
+        {
+            sql += " and u.UserId in (select UserId from ES_v_UserRole where RoleName = ?)";
+            ps.SetText(n++, "RoleName", roleName);
+        }
+        if (roleId > 0)
+        {
+            sql += " and u.UserId in (select UserId from ES_UserRole where RoleId = ?)";
+            ps.SetInt(n++, "RoleId", roleId);
+        }
+        if (uType >= 0)
+        {
+            sql += " and u.UType = ?";
+            ps.SetInt(n++, "UType", uType);
+        }
+        if (!string.IsNullOrEmpty(deptIds))
+        {
+            string ids = IdList(deptIds);
+            sql += withSubDept
+                ? " and u.DeptId in (select s.DeptId from ES_Dept s, ES_Dept p where p.DeptId in (" + ids + ") and (s.DeptId = p.DeptId or s.Path like p.Path || '%'))"
+                : " and u.DeptId in (" + ids + ")";
+        }
+        if (!string.IsNullOrEmpty(inUserIds)) sql += " and u.UserId in (" + IdList(inUserIds) + ")";
+        if (validOnly)
+        {
+            sql += " and coalesce(u.AccState, 0) = ?";
+            ps.SetInt(n++, "AccState", (int)CommonLib.CESEnum_UserState.normal);
+        }
+        if (mgrId > 0)
+        {
+            sql += " and u.UserId in (select UserId from ES_UserMgr where MgrId = ?)";
+            ps.SetInt(n++, "MgrId", mgrId);
+        }
+        IESRecordset rs = null;
+        try
+        {
+            rs = m_oDba.ExecQuery(sql, ps);
+            System.Collections.Generic.HashSet<int> found = new System.Collections.Generic.HashSet<int>();
+            for (; !rs.eof; rs.MoveNext()) found.Add(rs.get_fieldsInt(0, 0));
+            ESUsers all = GetAll(byName);
+            if (all == null) return null;
+            ESUsers us = new ESUsers();
+            foreach (ESUser u in all)
+                if (found.Contains(u.Id)) us.Add(byName ? u.Name : u.Login.ToLower(), u, u.Id);
+            return us;
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in ESUserRepo.GetList: " + e.Message);
+            return null;
+        }
+        finally
+        {
+            if (rs != null) rs.Dispose();
+        }
+    }
+
+    /// <summary>A comma list of ids as integers, so that it can stand in the SQL.</summary>
+    private static string IdList(string ids)
+    {
+        System.Collections.Generic.List<string> l = new System.Collections.Generic.List<string>();
+        foreach (string x in ids.Split(','))
+        {
+            int v;
+            if (int.TryParse(x.Trim(), out v)) l.Add(v.ToString());
+        }
+        return l.Count == 0 ? "-1" : string.Join(",", l);
     }
 }

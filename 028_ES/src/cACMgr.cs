@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Collections.Generic;
 using System.Linq;
 using CLDBCommon;
@@ -495,6 +495,15 @@ public class cACMgr: BaseDBOperator
             ThrowError(rtRepo.ErrInfo);
         }
         return rtTables;
+    }
+
+    /// <summary>The web site's form: the export, print, save-local and delete-detail rights.</summary>
+    public bool UserTmpAcl(int userId, string rtId, ref bool export, ref bool print, ref bool saveLocal, ref bool deleteDetail)
+    {
+        cUserTmpAcl acl = null;
+        if (!UserTmpAcl(userId, rtId, ref acl)) return false;
+        export = acl.export; print = acl.print; saveLocal = acl.saveLocal; deleteDetail = acl.deleteDetail;
+        return true;
     }
 
     public bool UserTmpAcl(int userId, string rtId, ref cUserTmpAcl userTmpAcl)

@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Collections.Generic;
 using CLDBCommon;
 
@@ -141,6 +141,23 @@ public class cRepCaseRepo : BOSet
     {
         bool lockedDelete = false;
         CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref lockedDelete, ref state);
+    }
+
+    /// <summary>The web site's forms: whether the case exists (the error is set when it can't be read).</summary>
+    public bool CheckState(string rcId)
+    {
+        string rtId = "", wiId = "", openByName = "", desc = "";
+        bool openedByOther = false, exists = false, locked = false;
+        return CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked) && exists;
+    }
+
+    public bool CheckState(string rcId, ref string rtId, ref string wiId, ref bool openedByOther, ref string openByName, ref string desc,
+        ref bool exists, ref bool locked)
+    {
+        int state = 0;
+        ClearErr();
+        CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref state);
+        return ErrNumber == 0;
     }
 
     /// <summary>Adds a new case, filled now by the given user (by its Filler when none is given).</summary>
