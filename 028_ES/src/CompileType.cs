@@ -1145,6 +1145,11 @@ public enum CESEnum_TabStyle : int {
     tsFree = simple,
     tsRowList = byRow,
     xTab = cross,
+    Tab_Free = simple,
+    Tab_Virtical = byRow,
+    ESSHEET_BIGHEAD1_UP = simple,
+    ESSHEET_BIGHEAD2_ONE = simple,
+    ESSHEET_BIG_HEAD_DEFINED = simple,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,

@@ -1,4 +1,4 @@
-﻿using System;
+using System;
 
 public partial class ESUserRepo : BOSet
 {

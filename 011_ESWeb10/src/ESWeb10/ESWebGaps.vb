@@ -372,6 +372,13 @@ Namespace ESWeb10.ESWeb10
                 Return fld(indexBaseOneOrName)
             End Get
         End Property
+        ''' <summary>The field whose fldId is id; Nothing when the table holds none.</summary>
+        Public Function fldById(ByVal id As Integer) As xlField
+            For i As Integer = 1 To fieldNum
+                If fld(i).fldId = id Then Return fld(i)
+            Next
+            Return Nothing
+        End Function
     End Class
 End Namespace
 

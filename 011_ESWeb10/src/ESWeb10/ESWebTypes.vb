@@ -86,6 +86,12 @@ Public Enum editStyle
     k2dBarcodeUseTypeDecode = 6   '二维码解码
     sign = 7 '手绘签名
     infoCollection = 8 '信息采集
+    na = cantEdit
+    hidden_num_cmt = hiddenV
+    Node_Select = tree
+    MultSelectLinkSub = list
+    clientCalc = 9
+    clientCalcNew = 10
 End Enum
 <Serializable()> _
 Public Structure colIndex

@@ -74,7 +74,7 @@ Partial Public Class BaseBook
         Dim rng As xlRng
         Dim tbl As xlTable = f.Parent
         For c = 1 To tbl.fieldNum
-            field = tbl.Field(c)
+            field = tbl.fld(c)
             ' The field range is cloned so that narrowing it to one row or column leaves the field
             ' itself unchanged.
             rng = CType(field.rng, xlRng).clone

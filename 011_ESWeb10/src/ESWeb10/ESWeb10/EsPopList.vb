@@ -89,9 +89,9 @@ Namespace ESWeb10.ESWeb10
             m_iR = xlF.rng.r1
             m_iC = xlF.rng.c1
             ' In a vertical table, record pos lies pos rows below the field's first cell.
-            If xlT.Style = xlTable.CESEnum_TabStyle.Tab_Virtical Then
+            If xlT.Style = CESEnum_TabStyle.Tab_Virtical Then
                 m_iR = m_iR + pos
-            ElseIf xlT.Style = xlTable.CESEnum_TabStyle.Tab_Virtical Then
+            ElseIf xlT.Style = CESEnum_TabStyle.Tab_Virtical Then
                 m_iC = m_iC + pos
             End If
         End Sub
@@ -124,7 +124,7 @@ Namespace ESWeb10.ESWeb10
                     m_oTabs = rtTabRepo.GetAll(thisBook.RtId, True, False, False)
                 Else
                     ' With KK the tables are read from the local database.
-                    m_oTabs = rtTabRepo.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(thisConn.localDBKey, ""), ESCalCln10.CESEnum_TabStyle.Tab_Free, False)
+                    m_oTabs = rtTabRepo.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(thisConn.localDBKey, ""), CESEnum_TabStyle.Tab_Free, False)
                 End If
                 For Each rtTab In m_oTabs
                     m_oF = rtTab.Fields.Item("F" & msRtfId)

@@ -1521,7 +1521,7 @@ Partial Public Class WebBook
 gotTreeFilterInfo:
                     Next
 
-                    valueStrList = valueStrList & off(CInt(IIf(tpv, -1, field.tabId)))    ' -1 -> 全部表, 否则 field.tabId
+                    valueStrList = valueStrList & off.coordinatesEx(CInt(IIf(tpv, -1, field.tabId)))    ' -1 -> 全部表, 否则 field.tabId
                 Next
             End If
             infoL = New Collections.ArrayList(2)

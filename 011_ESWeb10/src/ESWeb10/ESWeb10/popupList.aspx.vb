@@ -309,9 +309,9 @@ Partial Public Class popupList
         If m_oFldStd Is Nothing Then Return False
         Me.ViewState("isMultiSel") = m_oFldStd.MultiSel
 
-        If t.Style = ESRtTables.ESRtTable.CESEnum_TabStyle.ESSHEET_BIGHEAD2_ONE Or t.Style = ESRtTables.ESRtTable.CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED And f.HeadMark = 1 Then
+        If t.Style = CESEnum_TabStyle.ESSHEET_BIGHEAD2_ONE Or t.Style = CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED And f.HeadMark = 1 Then
             Me.ViewState("TabNum") = CDbl(cn.GetAttribute("r2")) - r + 1
-        ElseIf t.Style = ESRtTables.ESRtTable.CESEnum_TabStyle.ESSHEET_BIGHEAD1_UP Or t.Style = ESRtTables.ESRtTable.CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED And f.HeadMark = 2 Then
+        ElseIf t.Style = CESEnum_TabStyle.ESSHEET_BIGHEAD1_UP Or t.Style = CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED And f.HeadMark = 2 Then
             Me.ViewState("TabNum") = CDbl(cn.GetAttribute("c2")) - c + 1
         Else
             Me.ViewState("TabNum") = 0
@@ -785,11 +785,11 @@ Partial Public Class popupList
                 r1 = rcFld.GetAttribute("r1")
                 c1 = rcFld.GetAttribute("c1")
                 Select Case t.Style
-                    Case ESRtTable.CESEnum_TabStyle.ESSHEET_BIGHEAD2_ONE
+                    Case CESEnum_TabStyle.ESSHEET_BIGHEAD2_ONE
                         r1 = Num
-                    Case ESRtTable.CESEnum_TabStyle.ESSHEET_BIGHEAD1_UP
+                    Case CESEnum_TabStyle.ESSHEET_BIGHEAD1_UP
                         c1 = col
-                    Case ESRtTable.CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED
+                    Case CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED
                         If f.HeadMark = 1 Then
                             r1 = Num
                         ElseIf f.HeadMark = 2 Then
@@ -833,7 +833,7 @@ Partial Public Class popupList
         Next
 
         Dim tabStyle As Integer
-        If t.Style <> ESRtTable.CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED Then
+        If t.Style <> CESEnum_TabStyle.ESSHEET_BIG_HEAD_DEFINED Then
             tabStyle = t.Style - 1
         Else
             If f.HeadMark = 0 Then

@@ -1558,7 +1558,7 @@ Partial Public Class WebBook
                 Next
                 ' A field whose standard is set to FilterNoMatch passes -1 instead of the table
                 ' id. When several tables hold the field, the last one decides.
-                ttpra = ttpra & myTpField(CInt(IIf(isStdnomatch, -1, myField.tabId)))
+                ttpra = ttpra & myTpField.coordinatesEx(CInt(IIf(isStdnomatch, -1, myField.tabId)))
             Next i
         End If
 
