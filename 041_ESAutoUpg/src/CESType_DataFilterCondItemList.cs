@@ -2,6 +2,8 @@ using System.Collections.Generic;
 
 public class CESType_DataFilterCond
 {
+    /// <summary>How the conditions join (the filter XML's op attribute).</summary>
+    public string op = "";
     //过滤器条件
     private CESType_DataFilterCondItemList m_oList = new CESType_DataFilterCondItemList();
     public CESType_DataFilterCondItemList CondList { get { return m_oList; } }

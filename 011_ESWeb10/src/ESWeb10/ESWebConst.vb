@@ -126,10 +126,70 @@ Namespace ESWeb10.ESWeb10
         xlThick = 4
     End Enum
 
+    ''' <summary>A session on the local store (CESTypeConnState.isLocal).</summary>
+    Public Enum CESEnum_IsLocal
+        ES_server = 0
+        ES_local = 1
+    End Enum
+
+    ''' <summary>A work item's isFirst: 1 is the first step of its process, which no one has returned from.</summary>
+    Public Enum CESEnum_IsFirst
+        notFirst = 0
+        first = 1
+    End Enum
+
+    Public Enum CESEnum_BookIsFirst
+        NotBegin = 1
+    End Enum
+
+    ''' <summary>Field kinds the forms test SpecialBaseType for; no special base type of this version holds them.</summary>
+    Public Enum CESEnum_FldType
+        ESUser_MultSelect_FT = -2
+    End Enum
+
+    Public Enum CESEnum_NormalFieldType
+        TreeNodeSel = -3
+    End Enum
+
+    ''' <summary>What a rule parameter's paramsymbol reads: a constant or a field.</summary>
+    Public Enum CESEnum_ValueType
+        constant = 0
+        field = 1
+    End Enum
+
+    ''' <summary>What a data condition compares with: a value or a field.</summary>
+    Public Enum CESEnum_CompType
+        Value = 0
+        Field = 1
+    End Enum
+
+    ''' <summary>Where a rule applies (CESType_FilterRule.SuperRuleType: 0 any, 1 flow rules, 2 system rules).</summary>
+    Public Enum CESEnum_RuleApp
+        mainBook = 0
+    End Enum
+
+    ''' <summary>How a link opens a case: new, edit, show.</summary>
+    Public Enum Enum_WizOpenCase
+        esWizCaseNew = 0
+        esWizCaseEdit = 1
+        esWizCaseShow = 2
+    End Enum
+
+    Public Enum esCellFmt
+        esCell_Null = 0
+    End Enum
+
+    Public Enum esElementType
+        esEtSheet = 0
+    End Enum
+
     Public Module ESWebConst
         ''' <summary>Prefix of a local table's name; the table's id follows (as cescfgStdCln's "tab" &amp; tabId).</summary>
         Public Const cstTab As String = "tab"
         Public Const c_cTabFldsList As String = ""
+        ''' <summary>Resource key of the empty entry of a pop-up list, and the operator a tree group filters with.</summary>
+        Public Const g_FB_NULL As String = "g_FB_NULL"
+        Public Const g_ef_List_TreeGrp_Like As String = "like"
         Public Const LOCAL_VAL_SCP_TABLE_NM As String = "tab"
         Public Const LOCAL_VAL_SCP_FLD_NM As String = "kk"
         ''' <summary>Insert flags of BaseBook.delRC: rows or columns.</summary>
@@ -143,4 +203,13 @@ Namespace ESWeb10.ESWeb10
         End Enum
         Public ReadOnly cubDirect() As String = {"up", "down", "left", "right"}
     End Module
+End Namespace
+
+Namespace ESCore
+    ''' <summary>A role's department scope (DeptScope): none, the user's own department, the departments named.</summary>
+    Public Enum DeptScopeType
+        [Nothing] = 0
+        PrimaryDept = 1
+        Specified = 2
+    End Enum
 End Namespace

@@ -160,7 +160,7 @@ Namespace ESWeb10.ESWeb10
             o(key) = value
         End Sub
 
-        Public Function getProp(ByVal o As Hashtable, ByVal key As String, ByVal defaultValue As Object) As Object
+        Public Function getProp(ByVal o As Hashtable, ByVal key As String, Optional ByVal defaultValue As Object = Nothing) As Object
             If o Is Nothing OrElse Not o.ContainsKey(key) Then Return defaultValue
             Return o(key)
         End Function
@@ -181,6 +181,65 @@ Namespace ESWeb10.ESWeb10
         ''' <summary>Key of a cell: sheet, row and column joined by dashes, "2-10-3".</summary>
         Public Function joinId(ByVal sh As Integer, ByVal r As Long, ByVal c As Long) As String
             Return sh.ToString & "-" & r.ToString & "-" & c.ToString
+        End Function
+
+        ''' <summary>The result entry of a cell (sheet, row, column), made with t, r and c when first pushed.</summary>
+        Friend Function PushIn(ByVal h As Hashtable, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer) As Hashtable
+            Dim k As String = joinId(sh, r, c)
+            If Not h.ContainsKey(k) Then h.Add(k, New Hashtable From {{"t", sh}, {"r", r}, {"c", c}})
+            Return h(k)
+        End Function
+
+        ''' <summary>
+        ''' A cell's value, text and merge for the client: a span of 1 is sent as 0, a negative span not at all;
+        ''' s, css (as "xl"), mergedR and mergedC only when given.
+        ''' </summary>
+        Public Sub PushMerge(ByVal h As Hashtable, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByVal v As String, ByVal txt As String,
+                             Optional ByVal s As String = "", Optional ByVal rowSpan As Integer = -1, Optional ByVal colSpan As Integer = -1,
+                             Optional ByVal css As String = "", Optional ByVal mergedR As String = "", Optional ByVal mergedC As String = "")
+            Dim one As Hashtable = PushIn(h, sh, r, c)
+            If rowSpan = 1 Then rowSpan = 0
+            If colSpan = 1 Then colSpan = 0
+            appendProp(one, "v", v)
+            appendProp(one, "txt", txt)
+            If s <> "" Then appendProp(one, "s", s)
+            If rowSpan >= 0 Then appendProp(one, "rowSpan", rowSpan)
+            If colSpan >= 0 Then appendProp(one, "colSpan", colSpan)
+            If css <> "" Then appendProp(one, "xl", css)
+            If mergedR <> "" Then appendProp(one, "mergedR", mergedR)
+            If mergedC <> "" Then appendProp(one, "mergedC", mergedC)
+        End Sub
+
+        ''' <summary>A cell's style class for the client.</summary>
+        Public Sub PushCss(ByVal h As Hashtable, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByVal css As String)
+            appendProp(PushIn(h, sh, r, c), "xl", css)
+        End Sub
+
+        ''' <summary>A cell's data validation for the client: prompt and title, alert style, the first value or the formula the client evaluates, and the flags.</summary>
+        Public Sub PushDv(ByVal h As Hashtable, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByVal prompt As String, ByVal title As String,
+                          ByVal alertStyle As Integer, ByVal value1 As String, ByVal fmForClient As String, ByVal ignoreBlank As Boolean,
+                          ByVal showInput As Boolean, ByVal showError As Boolean, ByVal imeMode As Integer, ByVal isValid As Boolean)
+            Dim o As Hashtable = PushIn(h, sh, r, c)
+            appendProp(o, "im", prompt)
+            appendProp(o, "it", title)
+            appendProp(o, "as", alertStyle)
+            appendProp(o, "v1", value1)
+            appendProp(o, "fm", fmForClient)
+            appendProp(o, "ib", ignoreBlank)
+            appendProp(o, "si", showInput)
+            appendProp(o, "se", showError)
+            appendProp(o, "ime", imeMode)
+            appendProp(o, "valid", isValid)
+        End Sub
+
+        ''' <summary>The file name of an uploaded file without the client's folders.</summary>
+        Public Function GetPureFileName(ByVal fileName As String) As String
+            Return System.IO.Path.GetFileName(fileName.Replace("\", "/"))
+        End Function
+
+        ''' <summary>A new unique name for a file written on the server.</summary>
+        Public Function GetRndName() As String
+            Return Guid.NewGuid().ToString("N")
         End Function
 
         Public Sub parseId(ByVal key As String, ByRef sh As Object, ByRef r As Object, ByRef c As Object)

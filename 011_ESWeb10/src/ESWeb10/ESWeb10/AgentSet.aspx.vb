@@ -338,7 +338,7 @@ Partial Public Class AgentSet
 
             For i As Integer = 0 To tmps.Length - 1
 
-                tmp = repo.GetOne(tmps(i), ES.ESEnumCollection.CESEnum_KeyName.kntId, False)
+                tmp = repo.GetOne(tmps(i), CESEnum_KeyName.esById, False)
                 If repo.ErrNumber <> 0 Then
                     errWindow.errDebug(Me, repo.ErrNumber, repo.ErrDescription, True)
                     Exit Function

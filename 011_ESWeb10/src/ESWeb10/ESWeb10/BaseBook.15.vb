@@ -516,7 +516,7 @@ Namespace ESWeb10.ESWeb10
             Dim tmpRepo As cTmpRepo
             Dim tmpFile, caseName As String
             ' The working folder name varies per call through Timer and Rnd.
-            Dim tmpPath As String = rootPath & "\" & CStr(Timer) & CStr(Rnd())
+            Dim tmpPath As String = rootPath & "\" & CStr(DateAndTime.Timer) & CStr(Rnd())
             tmpFile = ""
             tmpRepo = New cTmpRepo
             tmpRepo.Connect(thisConn.m_stateForEsCore3, "", "")

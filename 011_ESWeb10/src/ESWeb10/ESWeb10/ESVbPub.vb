@@ -83,14 +83,14 @@ Public Class ESVbPub
         thisconn.m_stateForEsCore3 = state
     End Sub
     Public Shared Sub logout(ByRef page As ESBasePage)
-        ESWeb10.inc.EsWebCore.logout(page.Session)
+        EsWebCore.logout(page.Session)
         page.thisConn = Nothing
     End Sub
     Public Shared Sub checkInBook(ByRef thisConn As connInfo, ByRef thisBook As BookProp, Optional ByVal removeBookFromSession As Boolean = True)
-        ESWeb10.inc.EsWebCore.checkInBook(thisConn, thisBook, removeBookFromSession)
+        EsWebCore.checkInBook(thisConn, thisBook, removeBookFromSession)
     End Sub
     Public Shared Sub AfterLoginOnUI(ByRef thisConn As connInfo, ByVal addLog As Boolean, ByRef page As System.Web.UI.Page, Optional ByVal path As String = "")
-        ESWeb10.inc.EsWebCore.AfterLogin(thisConn, addLog, page.Session, path, True)
+        EsWebCore.AfterLogin(thisConn, addLog, page.Session, path, True)
         publicCls.ReturnStr(thisConn, page) '处理退单的问题
     End Sub
     Public Shared Function GetAgentUsers(ByRef thisConn As connInfo) As String

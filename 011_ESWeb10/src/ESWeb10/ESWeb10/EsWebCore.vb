@@ -156,7 +156,7 @@ Namespace ESWeb10.ESWeb10
             End If
 
             '得到sqlServer版本
-            If thisConn.m_stateForEsCore3.dbmsType = XDBMS.XDBMS_SQLSERVER Then thisConn.m_stateForEsCore3.dbMajorVersion = DBHelper.GetSqlServerVer(thisConn.m_stateForEsCore3)
+            If thisConn.m_stateForEsCore3.dbmsType = DBMSTypes.SqlServer Then thisConn.m_stateForEsCore3.dbMajorVersion = DBHelper.GetSqlServerVer(thisConn.m_stateForEsCore3)
 
             Dim oEsHome As New ESHome
             Dim oRepo As New ESHomeRepo

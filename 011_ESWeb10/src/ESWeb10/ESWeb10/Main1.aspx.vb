@@ -1878,7 +1878,7 @@ Partial Public Class Main1
         Dim filter = New CESType_FilterRule()
         With filter
             .rtIds = moBaseBook.BookProp.RtId
-            .RuleType = CESType_FilterRule.ERuleTypes.esWebSave
+            .RuleType = CStr(Enum_RuleType.eRuleUpd)
             If moBaseBook.BookProp.wftId > 0 Then
                 .wftId = moBaseBook.BookProp.wftId
             End If

@@ -161,7 +161,7 @@ Partial Public Class RequestUrl_verify
             oSheetNo = eSheet.Current
             ' t is 0-based while sh/@i is 1-based: t=0 finds sh[@i=1].
             Dim xe As System.Xml.XmlElement = xeBK.SelectSingleNode("sh[@i=" & (CInt(oSheetNo.key) + 1) & "]")
-            sErrMsg &= vbCrLf & Space(2) & rmFunc1(mRm.GetString("S00414"), xe.GetAttribute("n")) & vbCrLf
+            sErrMsg &= vbCrLf & Space(2) & rmFunc(mRm.GetString("S00414"), xe.GetAttribute("n")) & vbCrLf
             oh = oSheetNo.value
             If oh("*") <> "" Then
                 sErrMsg &= Space(6) & oh("*").Substring(1) & Space(1) & mRm.GetString("S00415") & vbCrLf

@@ -863,7 +863,7 @@ skipTheRule:
             ' Switch takes the first true pair, so a new book counts as new even if it is
             ' read-only. Otherwise the ops are nonNewBook, plus tmpSaveBook when the book is
             ' temp-saved.
-            Dim sOps As String = Switch(thisBook.IsNew, Enum_esRuleOp.NewBook,
+            Dim sOps As String = Interaction.Switch(thisBook.IsNew, Enum_esRuleOp.NewBook,
                                thisBook.IsReadOnly, Enum_esRuleOp.ReadOnlyBook,
                                True, Enum_esRuleOp.nonNewBook & IIf(thisBook.WiIsTempSaved, "," & Enum_esRuleOp.tmpSaveBook, ""))
 

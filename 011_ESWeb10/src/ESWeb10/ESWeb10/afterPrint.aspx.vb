@@ -61,7 +61,7 @@ Partial Class afterPrint
             If mbHasError Then ht.Add("errNum", miErrNum)
             If mbHasError Then ht.Add("errMsg", msErrMsg)
 
-            sData = LitJson.JsonTools.toJson(ht, False)
+            sData = JsonTools.toJson(ht, False)
 
             Response.AppendHeader("xh-id", mainfunc.getXHID(Request.Headers))
             Response.Write(sData)

@@ -7,7 +7,7 @@ Public Class frmAutoFill
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         DataBind()
         If Session("conn") Is Nothing OrElse thisConn.workByReplacer Then
-            errWindow.errDebug(Me, CLDBCommon.RecReqCode.Other, mRm.GetString("S00272"))
+            errWindow.errDebug(Me, DebugID.UserDefine, mRm.GetString("S00272"))
             Exit Sub
         End If
         If Not IsPostBack Then

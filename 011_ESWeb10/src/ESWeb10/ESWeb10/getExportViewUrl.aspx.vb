@@ -45,7 +45,7 @@ Public Class getExportViewUrl
         sDefaultFileName = ""
 
         Randomize()
-        sDefaultFileName = Timer() & Rnd()
+        sDefaultFileName = DateAndTime.Timer & Rnd()
         fileDirectory = Server.MapPath("../chart") & "\"
         fileRealName = System.IO.Path.GetFileName(Request.QueryString("fileRealName").ToString)
 

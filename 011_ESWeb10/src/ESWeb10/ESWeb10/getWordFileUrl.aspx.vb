@@ -75,7 +75,7 @@ Namespace ESWeb10.ESWeb10
                 Dim aryFileName() As String
 
                 Randomize()
-                sTempTileName = Timer() & Rnd()
+                sTempTileName = DateAndTime.Timer & Rnd()
                 sChartPath = Server.MapPath("../chart") & "\"
                 ' Only the file-name part of the query value is kept. A name without a .doc or
                 ' .docx ending gets .docx, e.g. "report" becomes "report.docx".

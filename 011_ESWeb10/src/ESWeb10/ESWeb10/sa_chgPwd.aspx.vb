@@ -16,7 +16,7 @@ Public Class sa_chgPwd
         lbl.Visible = False
         lblCannotchgPwd.Visible = False
         If Session("conn") Is Nothing Then
-            errWindow.errDebug(Me, CLDBCommon.RecReqCode.Other, mRm.GetString("S00272"))
+            errWindow.errDebug(Me, DebugID.UserDefine, mRm.GetString("S00272"))
             '您访问的页面没有权限，
             'DataBind()必须放在errWindow.errDebug后，才会使本页上的所有带表达式的内容生效
             DataBind()

@@ -335,7 +335,7 @@ Partial Public Class sysRole
                     ' valid() has already rejected an empty selRoles.
                     .SuperRoleId = CInt(selRoles.Items(selRoles.SelectedIndex).Value)
                     .SuperRoleName = selRoles.Items(selRoles.SelectedIndex).Text
-                    .SuperDeptType = Switch(rdoAnyDept.Checked, 0, rdoSameDept.Checked, 1, rdotxtDept.Checked, 2)
+                    .SuperDeptType = Interaction.Switch(rdoAnyDept.Checked, 0, rdoSameDept.Checked, 1, rdotxtDept.Checked, 2)
                     If .SuperDeptType = 2 Then
                         ' When no department is chosen, 0 is stored.
                         If hidDeptIds.Value = "" Then

@@ -390,7 +390,7 @@ Public Class sysShowGrd
                 row(2) = user1.Login
                 row(3) = user1.DeptName
                 row(4) = IIf(user1.BuiltIn = True, mRm.GetString("S00491"), "")
-                row(5) = IIf(user1.Locked = True, mRm.GetString("S00295"), IIf(user1.AccState = ESCoreConst.CESEnum_UserState.esUserAccDormant, mRm.GetString("S01100"), ""))
+                row(5) = IIf(user1.Locked = True, mRm.GetString("S00295"), IIf(user1.AccState = CESEnum_UserState.stopped, mRm.GetString("S01100"), ""))
                 row(6) = IIf(user1.IsAdministrator, 1, 0)
                 user1 = Nothing
                 t.Rows.Add(row)

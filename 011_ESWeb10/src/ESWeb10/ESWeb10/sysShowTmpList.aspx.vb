@@ -177,7 +177,7 @@ Partial Public Class sysShowTmpList
             If tmpAclRule Is Nothing Then
                 Throw New Exception(ESGlob.ErrDescription)
             End If
-            oFilter.OpType = ESEnums.OpType.opUnknow
+            oFilter.OpType = CESEnum_opType.opUnknown
             ' The admin check compares the login name without regard to case. UserId is passed as
             ' 0 in every branch except the one that uses the logged-in user's own id.
             If tmpAclRule.AdminDesignAll = True AndAlso thisConn.m_stateForEsCore3.loginInfo.userLogin.ToLower() = "admin" Then

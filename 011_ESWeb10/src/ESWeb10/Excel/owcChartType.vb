@@ -59,6 +59,7 @@ Namespace ESWeb10.Excel
         owcChartLineStacked = chChartTypeLineStacked
         owcChartLineStacked100 = chChartTypeLineStacked100
         owcChartPie = chChartTypePie
+        owcChartPie3D = chChartTypePie
         owcChartStockHLC = chChartTypeStockHLC
         owcChartStockOHLC = chChartTypeStockOHLC
         owcChartLineMarkersStacked = chChartTypeLineStackedMarkers

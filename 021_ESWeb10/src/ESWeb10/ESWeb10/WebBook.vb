@@ -414,7 +414,7 @@ Partial Public Class WebBook
             myfltr = New CESType_FilterRule()
             myfltr.rtIds = thisBook.RtId
             myfltr.RuleType = ""
-            myfltr.SuperRuleType = ESCal3.CESEnum_SuperRuleType.Update
+            myfltr.SuperRuleType = Enum_RuleType.eRuleUpd
             If thisBook.wftId > 0 Then
                 myfltr.wftId = thisBook.wftId
             End If
