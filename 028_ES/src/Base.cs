@@ -185,7 +185,7 @@ public class CESError
     /// <summary>Takes on the error an operation left and raises it; does nothing when the operation succeeded.</summary>
     public void CheckExecIsOk(BribeNex.ESBaseObj obj, string location = "") { CheckExecIsOk(obj.ErrInfo, location); }
     public void CheckExecIsOk(CESError err, string location = "") { if (err != null && err.ErrNumber != 0) CheckExecIsOk(err.ErrNumber, err.ErrDescription); }
-    public void CheckExecIsOk(int errNumber, string errDescription)
+    public void CheckExecIsOk(int errNumber, string errDescription, string location = "")
     {
         if (errNumber == 0) return;
         SetError(errNumber, errDescription);

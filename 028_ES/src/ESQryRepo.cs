@@ -1078,6 +1078,13 @@ public class ESQryRepo : cBORepo
     /// rstx, hiddenFldNames
     /// </summary>
     /// <returns></returns>
+    /// <summary>The query's data, for callers that do not read the hidden columns.</summary>
+    public CLDBCommon.IESRecordset GetData(cESQry x, ref int totalRowCount)
+    {
+        string hiddenCols = "";
+        return GetData(x, ref totalRowCount, ref hiddenCols);
+    }
+
     public CLDBCommon.IESRecordset GetData(cESQry x,
         ref int totalRowCount, ref string hiddenCols,
                                    int pageSize = 0, int pageNo = 1,

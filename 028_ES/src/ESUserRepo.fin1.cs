@@ -92,6 +92,45 @@ public partial class ESUserRepo : BOSet
         }
     }
 
+    /// <summary>Whether the user must change the password before going on (listed in ES_v_UserMustChgPwd).</summary>
+    public bool CheckMustChgPwd(int userId, ref bool mustChange)
+    {
+        string sql = "select count(*) from ES_v_UserMustChgPwd where UserId = ?";
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        try
+        {
+            IESRecordset rs = m_oDba.ExecQuery(sql, ps);
+            mustChange = rs.get_fieldsInt(0, 0) > 0;
+            rs.Dispose();
+            return true;
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in ESUserRepo.CheckMustChgPwd: " + e.Message);
+            return false;
+        }
+    }
+
+    /// <summary>Records now as the user's last login (ES_User.LstLoginTime).</summary>
+    public bool SetLoginTime(int userId)
+    {
+        string sql = "update ES_User set LstLoginTime = ? where UserId = ?";
+        cESParams ps = new cESParams();
+        ps.SetDate(0, "LstLoginTime", DateTime.Now);
+        ps.SetInt(1, "UserId", userId);
+        try
+        {
+            if (!m_oDba.ExecSql(ref sql, ps)) { SetErr(m_oDba.errDescription); return false; }
+            return true;
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in ESUserRepo.SetLoginTime: " + e.Message);
+            return false;
+        }
+    }
+
     /// <summary>A comma list of ids as integers, so that it can stand in the SQL.</summary>
     private static string IdList(string ids)
     {

@@ -41,4 +41,32 @@ public partial class cESM : BaseDBOperator
         cSaveResult result = new cSaveResult();
         return BatchBackWorkItem(rtId, wiIds, datas, rcIds, ref delIds, ref result);
     }
+    public bool BackWorkItem(string wiId, ref string delIds, string rcId, string rtId, string kk, ref string backWi)
+    {
+        cSaveResult result = new cSaveResult();
+        return BackWorkItem(wiId, ref delIds, rcId, rtId, kk, ref backWi, ref result);
+    }
+
+    /// <summary>The save without the cases to save again (reSaveRcIds), which the caller does not read.</summary>
+    public bool CaseSave(string kk, string rtId, string rcId, ref string fldsHasAutoId, ref string prompt, ref string openIds, ref string wiIds,
+        bool isNewCase, string wiId = "", int wftId = 0, string wftName = "", bool temporary = false, int userId = 0, string nextWfts = "",
+        bool wiReadOnly = false, string formFile = "", string location = "", bool isCaxForm = false)
+    {
+        string reSaveRcIds = "";
+        return CaseSave(kk, rtId, rcId, ref fldsHasAutoId, ref prompt, ref openIds, ref wiIds, ref reSaveRcIds, isNewCase, wiId, wftId, wftName,
+            temporary, userId, nextWfts, wiReadOnly, formFile, location, isCaxForm);
+    }
+
+    /// <summary>The template's tables for the user, without the rights and options, which the caller does not read.</summary>
+    public bool GetBenchTmpTable(ref ESRtTables tabs, string rtId, int userId, int tId)
+    {
+        cUserTmpAcl acl = null;
+        return GetBenchTmpTable(ref tabs, ref acl, rtId, userId, new ESCore3.CESType_UserOption(), tId);
+    }
+
+    /// <summary>The list's form: marks the case open and tells whether it opened read-only; the last flag has no counterpart here.</summary>
+    public bool MarkOpen(string rcId, string wiId, ref bool ifReadOnly, bool readOnly, bool fromList)
+    {
+        return MarkOpen(rcId, wiId, readOnly, ref ifReadOnly);
+    }
 }

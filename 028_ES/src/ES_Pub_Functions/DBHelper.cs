@@ -822,6 +822,14 @@ namespace ES_Pub_Functions
             return connInfo;
         }
 
+        /// <summary>The login database of dbAlias, for callers that do not need the application's id and name.</summary>
+        public static string _GetLoginDb(string dbAlias, CESTypeConnState st)
+        {
+            int appId = 0;
+            string appName = "";
+            return _GetLoginDb(dbAlias, st, ref appId, ref appName);
+        }
+
         public static string _GetLoginDb(string dbAlias, CESTypeConnState st, ref int appId, ref string appName)
         {
             st.db = "ESSystem";

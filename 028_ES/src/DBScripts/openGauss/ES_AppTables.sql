@@ -3944,6 +3944,12 @@ select a.RoleId, a.RoleName, a.UserId, a.UserName, a.UserLogin, a.DeptScope, a.D
 from ES_v_UserRole_0 a
 left join ES_Dept dp on dp.deptid = a.deptid
 ;
+-- Users who must set a password before going on: one never set (PwdDate empty), unless exempt (PwdNoChange).
+create or replace view ES_v_UserMustChgPwd as
+select u.UserId, u.UserLogin
+from ES_User u
+where u.PwdDate is null and coalesce(u.PwdNoChange, 0) = 0
+;
 create or replace view ES_v_WiLink as
 select l.PrevWiId, l.WiId
 from ES_WiLink l
