@@ -17,7 +17,7 @@ namespace CLDBCommon
         public string ErrDesc { get { return m_errDesc; } }
         public int ErrNum { get { return m_errDesc == "" ? 0 : -1; } }
 
-        public void Init(string serverAndPort, object proxy, string s = "", bool b = false) { m_server = serverAndPort ?? ""; }
+        public void Init(string serverAndPort, object proxy = null, string s = "", bool b = false) { m_server = serverAndPort ?? ""; }
 
         /// <summary>Tries a login to the database db on server:port (the server of every DBMS type is PostgreSQL here).</summary>
         public bool CanConnect(DBMSTypes dbmsType, string server, int port, string db, string uid, string pwd, object option = null,

@@ -13,6 +13,9 @@ public class cIMA : ESBaseObj
     static private ProxyInfo _proxy = new ProxyInfo(ProxyType.proxyNone, "", 0, "", "");
     private CLDBCommon.DBMSTypes _dbms;
     public override CLDBCommon.DBMSTypes DBMSType2 { get => _dbms; set => _dbms = value; }
+    /// <summary>The message sent without a proxy.</summary>
+    public bool SendMsg(string server, int port, cMsgInfo msg) { return SendMsg(server, port, null, msg); }
+
     public bool SendMsg(string server, int port, ProxyInfo proxy, cMsgInfo msg, DBAgent dbAgent = null)
     {
         DBAgent dac = null;

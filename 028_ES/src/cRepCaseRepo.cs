@@ -110,10 +110,11 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>The case's state; a case that is not there throws.</summary>
-    public void CheckState(string rcId, ref cRepCase rc)
+    public bool CheckState(string rcId, ref cRepCase rc)
     {
         rc = GetOne(rcId);
         if (rc == null) ThrowError(ErrInfo);
+        return true;
     }
 
     /// <summary>

@@ -334,4 +334,29 @@ public class ESHome : BOItem
     private bool m_bUseSms;
 
     private bool m_bSmsLogin;
+
+    /// <summary>
+    /// Whether a file of fileSize bytes may be added: against fileSizeLimit, or for a link field ("Link") without
+    /// one against AttLimit. A limit is a number of bytes, or of kilobytes or megabytes with a K or M after it;
+    /// none means no limit.
+    /// </summary>
+    public bool CheckFileLimit(int fileSize, string addType, string fileSizeLimit)
+    {
+        if (addType == "Link" && string.IsNullOrEmpty(fileSizeLimit)) fileSizeLimit = AttLimit;
+        if (string.IsNullOrEmpty(fileSizeLimit)) return true;
+        string s = fileSizeLimit.Trim().ToUpper();
+        double unit = s.EndsWith("K") ? 1024 : s.EndsWith("M") ? 1024 * 1024 : 1;
+        double limit = double.Parse(s.TrimEnd('K', 'M', 'B')) * unit;
+        if (fileSize <= limit) return true;
+        SetErr(ResourceExternal.ErrMsg(55604, new string[] { fileSizeLimit }), CESEnum_ErrType.Customed, "");
+        return false;
+    }
+
+    /// <summary>The BI site's address: BIUrl holds a JSON list of entries with a BIUrl, the first of which is used.</summary>
+    public string GetBIUrl(string server)
+    {
+        if (string.IsNullOrEmpty(BIUrl)) return "";
+        Newtonsoft.Json.Linq.JArray a = Newtonsoft.Json.Linq.JArray.Parse(BIUrl);
+        return a.Count == 0 ? "" : (string)a[0]["BIUrl"];
+    }
 }

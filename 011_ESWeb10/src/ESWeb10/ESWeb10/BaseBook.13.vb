@@ -157,7 +157,7 @@ Partial Public Class BaseBook
                     Dim v As Object = v1(i_f - 1)
                     ' Parameter 0 is kk and 1 is rn, and the fields follow from index 2 in list
                     ' order.
-                    DBHelper.SetCol(oCols, pp_name(i_f - 1), v, pp_dtyp(i_f - 1), False, Nothing, False, 1 + i_f)
+                    DBHelper.SetColObject(oCols, pp_name(i_f - 1), v, CInt(pp_dtyp(i_f - 1)), False, Nothing, False, 1 + i_f)
                 Next
                 pos = pos + 1
             End If

@@ -502,7 +502,7 @@ Namespace ESWeb10.ESWeb10
             End Using
         End Sub
 
-        Private Sub assignErr(ByRef info As ErrInfo, ByVal errNumber As String, ByVal errPara As String, ByVal errSource As String)
+        Private Sub assignErr(ByRef info As ErrInfo, ByVal errNumber As String, ByVal errPara As String, Optional ByVal errSource As String = "")
             ' errNumber must be numeric text. The source is pushed onto the existing source chain.
             info.Number = CInt(errNumber)
             info.Description = errPara

@@ -259,7 +259,7 @@ Partial Public Class BaseBook
             ' This is true unless both callForShowAutoId and callForEncode are set, so rules are
             ' skipped only in that case.
             If Not callForShowAutoId Or Not callForEncode Then
-                Call Rule_TriggerRule(transType, aTable, Nothing, infoVal, symbol, infoKeys, infoDates)
+                Call Rules.Rule_TriggerRule(transType, aTable, Nothing, infoVal, symbol, infoKeys, infoDates)
             End If
 
         Next
@@ -308,7 +308,7 @@ Partial Public Class BaseBook
             End If
             If Not String.IsNullOrEmpty(ExeRule) Then
                 '20190418
-                Rule_TriggerRule(ExeRule, curTable, Nothing, infoVal, transType, infoKeys, infoDates)
+                Rules.Rule_TriggerRule(ExeRule, curTable, Nothing, infoVal, transType, infoKeys, infoDates)
                 ' The reset keeps one barcode table's rule from running again for a later table
                 ' that has no entry.
                 ExeRule = ""

@@ -189,7 +189,7 @@ Partial Public Class RequestUrl_applyRules
                 End If
 
                 If expandWholeRow = False And needRequestOp = True Then
-                    charsHash = getOpsHash(thisConn.localDba, moBaseBook.BookProp.kk)
+                    charsHash = localDB.getOpsHash(thisConn.localDba, moBaseBook.BookProp.kk)
                 End If
 
                 ' Whole-row expansion skips chart and format refresh. The response then carries

@@ -312,9 +312,9 @@ Partial Public Class CasePrint
 		Dim rcXml1 As String = thisBook.moTpRoot.OuterXml
 		Dim rcXml_rc As String = rcXml
 		Dim shapeXml As String = MakeShapeXML(thisBook, rcXml)
-		Dim PrintProp As String = thisBookData.printProp
+		Dim PrintProp As String
 		'PrintProp该属性不是xml格式，需要先使用sec/sec.js 解密
-		PrintProp = PubWeb.Decrypt(PrintProp, PubWeb.esSec_op.printXml)
+		PrintProp = PubWeb.Decrypt(thisBookData.printProp, PubWeb.esSec_op.printXml)
 		'使用DOM xml格式输出
 		PrintProp = publicCls.Print_getCasePrintProp(PrintProp)
 		Dim rtid As String = thisBookData.thisBook.RtId
