@@ -285,6 +285,31 @@ public class cGetData : BOSet
 
     #region 读
 
+    // The web site's forms, which hand in no user options.
+    public IESRecordset GetData(string rtId, ESRtTables rtts, string tname, ref int rowCount, ref string hiddenCols,
+        int pageSize = 0, int pageNo = 0, int userId = 0, string grpFilter = "", string dataFilterXml = "", string showField = "",
+        string likeStr = "", string sortName = "", CESEnum_OrdType sortType = CESEnum_OrdType.eOrderByNone, string likeFlds = "", string rcIds = "")
+    {
+        return GetData(rtId, rtts, tname, ref rowCount, ref hiddenCols, null, pageSize, pageNo, userId, grpFilter, dataFilterXml, showField,
+            likeStr, sortName, sortType, likeFlds, rcIds);
+    }
+
+    public IESRecordset GetData_todo(string rtId, ESRtTables rtts, string tname, int wftId, ref int rowCount, ref string hiddenCols,
+        int pageSize = 0, int pageNo = 0, int userId = 0, string grpFilter = "", string dataFilterXml = "", string showField = "",
+        string likeStr = "", string sortName = "", CESEnum_OrdType sortType = CESEnum_OrdType.eOrderByNone, string likeFlds = "")
+    {
+        return GetData_todo(rtId, rtts, tname, wftId, ref rowCount, ref hiddenCols, null, pageSize, pageNo, userId, grpFilter, dataFilterXml,
+            showField, likeStr, sortName, sortType, likeFlds);
+    }
+
+    public IESRecordset GetData_done(string rtId, ESRtTables rtts, string tname, int wftId, ref int rowCount, ref string hiddenCols,
+        int pageSize = 0, int pageNo = 0, int userId = 0, string grpFilter = "", string dataFilterXml = "", string showField = "",
+        string likeStr = "", string sortName = "", CESEnum_OrdType sortType = CESEnum_OrdType.eOrderByNone, string likeFlds = "")
+    {
+        return GetData_done(rtId, rtts, tname, wftId, ref rowCount, ref hiddenCols, null, pageSize, pageNo, userId, grpFilter, dataFilterXml,
+            showField, likeStr, sortName, sortType, likeFlds);
+    }
+
     public IESRecordset GetData(string rtId, ESRtTables rtts, string tname, ref int rowCount, ref string hiddenCols,
         CESType_UserOption userOpt, int pageSize = 0, int pageNo = 0, int userId = 0,
         string grpFilter = "", string dataFilterXml = "", string showField = "", string likeStr = "",

@@ -161,6 +161,36 @@ public class cRepCaseRepo : BOSet
         return ErrNumber == 0;
     }
 
+    /// <summary>The case links whose numbers are in the comma list linkNos: LinkNo and display; null on an error.</summary>
+    public IESRecordset GetCaseLinkByLinkNos(string linkNos)
+    {
+        string[] nos = linkNos.Split(',');
+        cESParams ps = new cESParams();
+        for (int i = 0; i < nos.Length; i++) ps.SetText(i, "No" + i, nos[i]);
+        string sql = "select No as LinkNo, Display as display from ES_CaseLink where No in (" + string.Join(",", System.Linq.Enumerable.Repeat("?", nos.Length)) + ")";
+        try
+        {
+            return m_oDba.ExecQuery(sql, ps);
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in cRepCaseRepo.GetCaseLinkByLinkNos: " + e.Message);
+            return null;
+        }
+    }
+
+    /// <summary>Records now as the time the case was printed.</summary>
+    public bool setPrintTime(string rcId)
+    {
+        string sql = "update ES_RepCase set PrintTime = ? where RcId = ?";
+        cESParams ps = new cESParams();
+        ps.SetDate(0, "PrintTime", DateTime.Now);
+        ps.SetText(1, "RcId", rcId);
+        if (m_oDba.ExecSql(ref sql, ps)) return true;
+        SetErr(m_oDba.errDescription);
+        return false;
+    }
+
     /// <summary>Adds a new case, filled now by the given user (by its Filler when none is given).</summary>
     public bool AddCase(ref cRepCase rc, bool immediate = false, int userId = 0, string userName = "")
     {

@@ -242,6 +242,25 @@ Namespace ESWeb10.ESWeb10
             Return Guid.NewGuid().ToString("N")
         End Function
 
+        ''' <summary>
+        ''' The call-centre settings of an application from the site's cti_appConfig file: the first element whose
+        ''' app and db attributes name the login's application and database (either may be left out), with the
+        ''' attributes wait_svr, sessionToken, rtNo (template numbers joined by commas) and new_url (one cell range
+        ''' per template, "r1c1|dbId|r2c2|rtId", joined by commas). Values stay as they are when none fits.
+        ''' </summary>
+        Public Sub GetCtiConfigFromXml(ByVal doc As XmlDocument, ByVal appName As String, ByVal db As String, ByRef waitSvr As String,
+                                       ByRef sessionToken As String, ByRef rtNo As String, ByRef newUrl As String)
+            For Each e As XmlElement In doc.DocumentElement.SelectNodes("*")
+                If (e.GetAttribute("app") = "" OrElse e.GetAttribute("app") = appName) AndAlso (e.GetAttribute("db") = "" OrElse e.GetAttribute("db") = db) Then
+                    waitSvr = e.GetAttribute("wait_svr")
+                    sessionToken = e.GetAttribute("sessionToken")
+                    rtNo = e.GetAttribute("rtNo")
+                    newUrl = e.GetAttribute("new_url")
+                    Return
+                End If
+            Next
+        End Sub
+
         Public Sub parseId(ByVal key As String, ByRef sh As Object, ByRef r As Object, ByRef c As Object)
             Dim parts() As String = key.Split("-"c)
             sh = CInt(parts(0))

@@ -100,7 +100,7 @@ Public Class getStdInfo
                 Dim stdType As Integer = 0
                 Dim stdMIA As Integer = 0
                 If Not stdId = 0 Then
-                    EsWebCore.SetFldStdInfoOnDynamic(fld, stdId.ToString)
+                    EsWebCore.SetFldStdInfoOnDynamic(fld, stdId.ToString, CESEnum_StdType.Std)
                     ' If the field has no standard name after the lookup, the default values are
                     ' kept.
                     If Not fld.stdName = "" Then

@@ -1853,7 +1853,7 @@ Namespace ESWeb10.ESWeb10
             lRsCount = 0
             data.Connect(conn, "", "")
             rs = data.GetData(tab.RtId, tabs, tab.Name, lRsCount, strUrlParam, iPageSize, CurrentPageIndex, userId, sGrpFilter, sFilter, sShowField, likeStr, sOrdByFLd, OrdBy, "", rcIds)
-            hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New ArrayList), strUrlParam, True, 0)
+            hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New colIndex), strUrlParam, True, 0)
             '创建sheet
             sheet = wb.CreateSheet(IIf(tab.Alias <> "", tab.Alias, tab.Name))
 
@@ -1901,7 +1901,7 @@ Namespace ESWeb10.ESWeb10
                 rowIndex = 0
                 tab = tabs.Item(i)
                 rs = data.GetData(tab, lRsCount, strUrlParam, rcId)
-                hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New ArrayList), strUrlParam, True, 0)
+                hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New colIndex), strUrlParam, True, 0)
 
                 '创建sheet
                 sheet = wb.CreateSheet(IIf(tab.Alias <> "", tab.Alias, tab.Name))

@@ -878,7 +878,7 @@ fillNoRecord:
         ''' </summary>
         Sub adjustMenu()
             Dim tr As System.Web.UI.WebControls.TableRow
-            Dim linkbutton As System.Web.UI.WebControls.Control
+            Dim linkbutton As System.Web.UI.Control
             Dim ownStatusText As String = ""
             Dim addUndo As Boolean = False
 
