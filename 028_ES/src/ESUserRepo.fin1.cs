@@ -131,6 +131,27 @@ public partial class ESUserRepo : BOSet
         }
     }
 
+    /// <summary>The banners the user hid (ES_UserBanner), as ids each followed by a comma: "3,2,1,".</summary>
+    public bool GetHiddenBanners(int userId, ref string banners)
+    {
+        string sql = "select BannerId from ES_UserBanner where UserId = ?";
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        try
+        {
+            IESRecordset rs = m_oDba.ExecQuery(sql, ps);
+            banners = "";
+            for (; !rs.eof; rs.MoveNext()) banners += rs.get_fieldsInt(0, 0) + ",";
+            rs.Dispose();
+            return true;
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in ESUserRepo.GetHiddenBanners: " + e.Message);
+            return false;
+        }
+    }
+
     /// <summary>A comma list of ids as integers, so that it can stand in the SQL.</summary>
     private static string IdList(string ids)
     {

@@ -769,7 +769,7 @@ Namespace ESWeb10.ESWeb10
             rs.MoveFirst()
             sql = Mid(sql, 2)
             If sql = "" Then Exit Sub
-            Dim oRepo As BOSet1
+            Dim oRepo As cRepCaseRepo
             oRepo = New cRepCaseRepo
             oRepo.Connect(thisConn.m_stateForEsCore3, "", "")
             rsTmp = DirectCast(oRepo, cRepCaseRepo).GetCaseLinkByLinkNos(sql)

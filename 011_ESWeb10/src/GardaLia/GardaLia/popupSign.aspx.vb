@@ -85,12 +85,12 @@ Public Class popupSign
 
             ' The keys are "T" plus the table id and "F" plus the "id" query value, for example T3
             ' and F12; only the first standard entry decides the sign pad.
-            mbUseSignPad = m_oBaseBook.EsTables.Item("T" & nTid).Fields.Item("F" & msRtfId).FldStdList(0).FldSign.UseSignPad()
+            mbUseSignPad = m_oBaseBook.EsTables.Item("T" & nTid).Fields.Item("F" & msRtfId).FldStdList(0).FldSign.UseSignPad
 
             Dim repo As New ESSignatureRepo()
             Dim signs As New ESSignatures()
             repo.Connect(thisConn.m_stateForEsCore3, "", "")
-            signs = repo.GetUserSign(sUserId)
+            signs = repo.GetUserSign(CInt(sUserId))
 
             Dim s As sign
             Dim list As New System.Collections.ArrayList()
