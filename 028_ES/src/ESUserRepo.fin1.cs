@@ -152,6 +152,12 @@ public partial class ESUserRepo : BOSet
         }
     }
 
+    /// <summary>The users of the departments deptIds, with their sub-departments when withSubDept.</summary>
+    public ESUsers GetAllInDepts(string deptIds, bool withSubDept)
+    {
+        return GetList("", 0, -1, deptIds, withSubDept);
+    }
+
     /// <summary>A comma list of ids as integers, so that it can stand in the SQL.</summary>
     private static string IdList(string ids)
     {
