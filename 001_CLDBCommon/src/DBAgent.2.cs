@@ -24,7 +24,7 @@ namespace CLDBCommon
             EnumDriverType driverType = EnumDriverType.MSSQL, string driverName = "", string s1 = "", string s2 = "", string entryDb = "")
         {
             string cs = string.Format("Host={0};Port={1};Username={2};Password={3};Database={4};Timeout=15;Pooling=false",
-                server, port > 0 ? port : 5432, uid, pwd, string.IsNullOrEmpty(db) ? "postgres" : db.ToLowerInvariant());
+                server, port > 0 ? port : 5432, uid, cDBAccessorCreator.DbPwd(pwd), string.IsNullOrEmpty(db) ? "postgres" : db.ToLowerInvariant());
             return Try(() => { using (NpgsqlConnection c = new NpgsqlConnection(cs)) c.Open(); });
         }
 

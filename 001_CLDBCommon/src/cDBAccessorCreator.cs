@@ -74,7 +74,7 @@ namespace CLDBCommon
             NpgsqlConnectionStringBuilder b = new NpgsqlConnectionStringBuilder(string.Format(
                 "Host={0};Port={1};Username={2};Password={3};Timeout=15;No Reset On Close=true",
                 host, dbPort == "0" ? "5432" : dbPort, given ? si[3] : Setting("dbUid", "postgres"),
-                given ? si[4] : Setting("dbPwd", "")));
+                DbPwd(given ? si[4] : Setting("dbPwd", ""))));
             return Target(b, db);
         }
 
@@ -95,6 +95,31 @@ namespace CLDBCommon
             b.Database = name == "postgres" ? name : MasterDb;
             b.SearchPath = name == "postgres" || name == MasterDb ? "public" : name + ",public";
             return b.ConnectionString;
+        }
+
+        /// <summary>
+        /// The database password as the proxy read it from server.ini: the database tools store it
+        /// SM4-encrypted under the server.ini key (ES DBHelper.EncryptDbPwd_: key from SM3, Base64);
+        /// a value that is no such cipher text is the plain password.
+        /// </summary>
+        internal static string DbPwd(string pwd)
+        {
+            try
+            {
+                byte[] data = Convert.FromBase64String(pwd ?? "");
+                Org.BouncyCastle.Crypto.Digests.SM3Digest d = new Org.BouncyCastle.Crypto.Digests.SM3Digest();
+                byte[] k = Encoding.UTF8.GetBytes("<KEY_INI_>"), h = new byte[d.GetDigestSize()];
+                d.BlockUpdate(k, 0, k.Length);
+                d.DoFinal(h, 0);
+                Org.BouncyCastle.Crypto.Paddings.PaddedBufferedBlockCipher c = new Org.BouncyCastle.Crypto.Paddings.PaddedBufferedBlockCipher(
+                    new Org.BouncyCastle.Crypto.Engines.SM4Engine(), new Org.BouncyCastle.Crypto.Paddings.Pkcs7Padding());
+                c.Init(false, new Org.BouncyCastle.Crypto.Parameters.KeyParameter(h, 0, 16));
+                return Encoding.UTF8.GetString(c.DoFinal(data));
+            }
+            catch (Exception)
+            {
+                return pwd;
+            }
         }
 
         /// <summary>A key of the [database] section of server.ini in the program's folder (a web application's bin).</summary>

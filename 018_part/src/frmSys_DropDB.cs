@@ -122,12 +122,12 @@ public class frmSys_DropDB : baseForm
 
   private void btnPath_Click(object sender, EventArgs e)
   {
-    ESFileBrowserDialog.ESFolderBrowserDialog dlg = new ESFileBrowserDialog.ESFolderBrowserDialog();
+    ESFolderBrowserDialog dlg = new ESFolderBrowserDialog();
     if (!string.IsNullOrEmpty(txtPath.Text.Trim()))
     {
       dlg.DirectoryPath = txtPath.Text.Trim();
     }
-    if (dlg.ShowDialog() == DialogResult.OK)
+    if (dlg.ShowDialog(null) == DialogResult.OK)
     {
       txtPath.Text = dlg.DirectoryPath;
     }

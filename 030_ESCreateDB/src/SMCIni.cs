@@ -1,7 +1,6 @@
 using System.IO;
 using System.Windows.Forms;
 
-using CLCommLib;
 
 public class SMCIni : IniHelper
 {

@@ -1,6 +1,4 @@
 using CLDBCommon;
-using ESCommon;
-using ESFileBrowserDialog;
 using System;
 using System.Collections.Generic;
 using System.Drawing;

@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using ESAutoUpg.Properties;
 
 /// <summary>
 /// 资源/国际化相关的操作
@@ -208,7 +207,7 @@ public class ResourceControl
             name = "R" + name;
         }
 
-        string buffer = ResourceExternal.LoadResString(name, "");
+        string buffer = ResourceExternal.LoadResString(name, defaultText);
 
         return buffer;
     }

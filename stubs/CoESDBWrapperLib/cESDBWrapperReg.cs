@@ -11,6 +11,7 @@ namespace CoESDBWrapperLib_x64
         bool RegVerLogin(string serverIniInfo, string db, string clnVersion, out string serverVersion);
         string ESAddSession(string sessionInfo);
         bool D6D7BD26(out int year, out int month, out int day);
+        bool A1F34FD();
     }
 
     public class cESDBWrapperRegClass : cESDBWrapperReg
@@ -43,6 +44,13 @@ namespace CoESDBWrapperLib_x64
         public bool D6D7BD26(out int year, out int month, out int day)
         {
             year = month = day = 0;
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The licence check before a new application database is initialised: refuses.</summary>
+        public bool A1F34FD()
+        {
             Refuse();
             return false;
         }

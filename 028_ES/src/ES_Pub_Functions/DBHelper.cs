@@ -62,6 +62,61 @@ namespace ES_Pub_Functions
             return hex.ToString();
         }
 
+        /// <summary>
+        /// Rotates the embedded ten-character string left by i places. With i fixed at 0 the result is
+        /// the string in its original order. Both encrypting and decrypting the database password
+        /// depend on this key.
+        /// </summary>
+        private static string KeyIni_()
+        {
+            int i = 0;
+            if (i < 0) i = 0;
+            if (i > 9) i = 9;
+            char[] w = "<KEY_INI_>".ToCharArray();
+            string s = "";
+            for (int n = i; n <= 9; n++) s += w[n];
+            for (int n = 0; n <= i - 1; n++) s += w[n];
+
+            return s;
+        }
+
+        // 当前加解密密钥可能会改
+        public static string EncryptDbPwd_(string pwd)
+        {
+            string v = EncryptSM4(pwd, KeyIni_());
+            return v;
+        }
+
+        // 当前加解密密钥可能会改, 因此如果当前解不出, 判断下以前的密钥
+        public static string DecryptDbPwd_(string pwd, bool useOld = false)
+        {
+            string v = "";
+            // With useOld, the older Decrypt3 form is tried first and returned as soon as it yields
+            // text. Otherwise DecryptMessage tries SM4 and then the older form.
+            if (useOld)
+            {
+                v = Decrypt3(pwd, KeyIni_());   // 以前是用这个加密的
+                if (!string.IsNullOrEmpty(v))
+                {
+                    return v;   // 解的出来，说明用的是旧加密方法
+                }
+            }
+            v = DecryptMessage(pwd, KeyIni_());  // 新方法加密
+            return v;
+        }
+
+        public static string DecryptMessage(string cipher, string key)
+        {
+            string v = DecryptSM4(cipher, key);  // 新方法加密
+            // An empty SM4 result is taken as "not in SM4 form" and the older Decrypt3 form is tried
+            // next.
+            if (v == "")
+            {
+                v = Decrypt3(cipher, key);   // 以前是用这个加密的
+            }
+            return v;
+        }
+
         static byte[] SM3Bytes(byte[] data)
         {
             SM3Digest d = new SM3Digest();

@@ -1,7 +1,6 @@
 using System;
 using System.Windows.Forms;
 using ESBasic;
-using Hub;
 //---------------------------------------------
 // C                                  版本[6.0.2]
 // V ErrorControl

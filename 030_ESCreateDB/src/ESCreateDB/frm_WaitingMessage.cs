@@ -1,4 +1,3 @@
-using Hub;
 using System;
 using System.Threading;
 using System.Windows.Forms;

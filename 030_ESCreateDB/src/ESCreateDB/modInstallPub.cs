@@ -4,7 +4,6 @@ using System.IO;
 using System.Text;
 using System.Windows.Forms;
 using System.Data;
-using Hub;
 using ESBasic;
 
 //---------------------------------------------    

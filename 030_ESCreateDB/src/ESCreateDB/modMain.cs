@@ -3,7 +3,6 @@ using System.IO;
 using System.ServiceProcess;
 using System.Threading;
 using System.Windows.Forms;
-using Hub;
 using ESBasic;
 
 namespace ESCreateDB
