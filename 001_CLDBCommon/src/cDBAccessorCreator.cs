@@ -70,7 +70,7 @@ namespace CLDBCommon
             bool given = si != null && si.Length >= 6;
             string host = given ? si[0] : Setting("dbServer", server);
             string dbPort = given ? si[1] : Setting("dbPort", "5432");
-            if (string.IsNullOrEmpty(db)) db = given ? si[5] : Setting("database", "postgres");
+            if (string.IsNullOrEmpty(db)) db = given ? si[5] : Setting("database", Setting("mainDatabase", "postgres"));
             NpgsqlConnectionStringBuilder b = new NpgsqlConnectionStringBuilder(string.Format(
                 "Host={0};Port={1};Username={2};Password={3};Timeout=15;No Reset On Close=true",
                 host, dbPort == "0" ? "5432" : dbPort, given ? si[3] : Setting("dbUid", "postgres"),

@@ -46,7 +46,12 @@ public class IDBMOpenGauss : IDBM20
             // The name is unquoted here, so the server folds it to lower case. This matches the
             // lower-cased lookups in CheckMainDBExists and DropMainDB.
             string strSql = $"create database {db} dbcompatibility='B';";
-            m_oDba.ExecSql(ref strSql);
+            if (!m_oDba.ExecSql(ref strSql))
+            {
+                // A PostgreSQL server (the family openGauss comes from) has no compatibility modes.
+                strSql = $"create database {db};";
+                m_oDba.ExecSql(ref strSql);
+            }
             m_oDba.CommitTrans();
             if (m_oDba.errNumber != 0)
             {
