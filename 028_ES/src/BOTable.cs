@@ -898,7 +898,7 @@ public class BOTable:BaseDBOperator
         BOFld fld = _ValidField(fNameLower);
 
         // 必须是时间类型的字段
-        if (fld.DataType != ESDataTypes.ftDate)
+        if (fld.DataType != ESDataTypes.ftDate && fld.DataType != ESDataTypes.ftDateTime)
         {
             throw new ESUserInputException((int)ErrNo.is_not_date, TableNameDisp + "." + fld.FldNameDisp);
         }

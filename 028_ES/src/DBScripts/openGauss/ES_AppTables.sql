@@ -3826,6 +3826,11 @@ insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccSt
 ;
 insert into ES_UserRole (UserId, RoleId) select 1, 1 where not exists (select 1 from ES_UserRole where UserId = 1 and RoleId = 1)
 ;
+-- Role and user ids go on from these (ES_SysId 3 SysIdRoleId, 4 SysIdUserId).
+insert into ES_SysId (idName, maxId) select 3, 1 where not exists (select 1 from ES_SysId where idName = 3)
+;
+insert into ES_SysId (idName, maxId) select 4, 1 where not exists (select 1 from ES_SysId where idName = 4)
+;
 -- Work items (cProcInstRepo, cWorkItemRepo): State 0 waiting, 1 open, 2 done; the task (ES_WfTask) gives the
 -- template, name and task flags, the case (ES_RepCase) its lock state and last filler.
 -- ES_v_Wi_todo: the code names no source for _todoUserCanDel; NULL here.

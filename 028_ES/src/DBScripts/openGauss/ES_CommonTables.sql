@@ -253,7 +253,7 @@ create table if not exists ES_UserPwdHis (
 -- The tools update the one ES_HomeInfo row (version) and ES_GlobalSafe Id 1 without inserting them.
 insert into ES_HomeInfo (Id) select 1 where not exists (select 1 from ES_HomeInfo)
 ;
-insert into ES_GlobalSafe (Id) select 1 where not exists (select 1 from ES_GlobalSafe)
+insert into ES_GlobalSafe (Id, PwdCharSet) select 1, '000' where not exists (select 1 from ES_GlobalSafe)
 ;
 -- DBHelper.GetSysId runs "GetNewId idName, n": the first of n new ids of the counter idName (ES_SysId),
 -- whose row is made at 0 when missing.
