@@ -194,8 +194,8 @@ public class modInitDBFunc
                 str12 = DBHelper.EncryptSM4(str8, "<SM4_KEY_4>");
 
 				num++;
-				// The same fieldValue1 is refilled for every line, with fixed slot indexes 0 to 9,
-				// and inserted as that line's row.
+				// The same fieldValue1 is overwritten on every line, with fixed slot indexes 0 to
+				// 9, so only one insert happens after the loop.
 				fieldValue1.SetInt(0, "fileId", num);
 				fieldValue1.SetText(1, "fileName", fileName);
 				fieldValue1.SetInt(2, "ifNeedReg", num2);
@@ -207,6 +207,10 @@ public class modInitDBFunc
                 fieldValue1.SetText(7, "tmpSpec", str10);
                 fieldValue1.SetText(8, "tmpDesc", str11);
                 fieldValue1.SetText(9, "tmpEnt", str12);
+
+                Pubfunc.f_appItemToList(fileName, ref str13, ",", false);
+			}
+			reader.Close();
 
 
             //--- 当录入的行较多时，执行会导致超时
@@ -232,11 +236,6 @@ public class modInitDBFunc
                     }
                 }
             }
-
-                Pubfunc.f_appItemToList(fileName, ref str13, ",", false);
-			}
-			reader.Close();
-
 
 			string[] strArray2;
             cESParams fieldValue2;

@@ -17,12 +17,21 @@ static char *trim(char *s)
     return s;
 }
 
+/* Windows paths name folders with backslashes, as the callers pass them: opened with slashes. */
+static FILE *open_ini(const char *file, const char *mode)
+{
+    char name[4096], *c;
+    snprintf(name, sizeof name, "%s", file);
+    for (c = name; *c; c++) if (*c == '\\') *c = '/';
+    return fopen(name, mode);
+}
+
 /* Finds key in section of file; copies its value into out (size n). 1 when found. */
 static int lookup(const char *section, const char *key, char *out, int n, const char *file)
 {
     char line[4096], *p, *eq;
     int in = 0;
-    FILE *f = fopen(file, "r");
+    FILE *f = open_ini(file, "r");
     if (!f) return 0;
     while (fgets(line, sizeof line, f)) {
         p = trim(line);
@@ -65,7 +74,7 @@ long WritePrivateProfileString(const char *section, const char *key, const char 
     int in = 0, done = 0, sawSection = 0;
     size_t cap = 1 << 16, len = 0;
     char *out = malloc(cap);
-    FILE *f = fopen(file, "r");
+    FILE *f = open_ini(file, "r");
     if (!out) return 0;
     out[0] = 0;
 #define PUT(s) do { size_t l_ = strlen(s); while (len + l_ + 1 > cap) out = realloc(out, cap *= 2); memcpy(out + len, s, l_ + 1); len += l_; } while (0)
@@ -94,7 +103,7 @@ long WritePrivateProfileString(const char *section, const char *key, const char 
         if (!sawSection) { PUT("["); PUT(section); PUT("]\n"); }
         PUT(key); PUT("="); PUT(value); PUT("\n");
     }
-    f = fopen(file, "w");
+    f = open_ini(file, "w");
     if (!f) { free(out); return 0; }
     fputs(out, f);
     fclose(f);
