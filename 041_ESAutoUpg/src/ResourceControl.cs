@@ -244,9 +244,10 @@ public class ResourceControl
         string desc = errMsg;
         for (int i = 0; i < args.Length; i++)
         {
-            if (desc.IndexOf("@") <= -1)
+            int at = desc.IndexOf("@");
+            if (at <= -1)
                 break;
-            desc = desc.Replace("@", "[" + args[i] + "]");
+            desc = desc.Substring(0, at) + "[" + args[i] + "]" + desc.Substring(at + 1);
 
         }
         return desc;

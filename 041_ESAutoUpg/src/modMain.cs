@@ -245,7 +245,7 @@ internal static class modMain
     /// </summary>
     private static bool IsPathUnderDir(string baseDir, string fileName)
     {
-        string root = Path.GetFullPath(baseDir).TrimEnd('\\') + "\\";
+        string root = Path.GetFullPath(baseDir).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
         string full = Path.GetFullPath(baseDir + "\\" + fileName);
         return full.StartsWith(root, StringComparison.OrdinalIgnoreCase);
     }

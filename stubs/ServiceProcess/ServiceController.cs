@@ -1,6 +1,9 @@
 // Stand-in for the Windows service controller (System.ServiceProcess), which can't reach a Windows
-// service here: the members NfsSvrConfig calls to restart the file server's service. Each named
-// service keeps its status for the process; Start and Stop take effect at once.
+// service here: the members NfsSvrConfig calls to restart the file server's service and the
+// database tools call to see whether a service is installed. Each named service keeps its status
+// for the process; Start and Stop take effect at once. A service that was never started or stopped
+// here is installed when the service database names it, as on Windows: a key of its name under
+// HKLM\SYSTEM\CurrentControlSet\Services (Mono's registry); any other makes Status throw.
 using System;
 using System.Collections.Generic;
 
@@ -34,7 +37,12 @@ namespace System.ServiceProcess
                 lock (statuses)
                 {
                     ServiceControllerStatus status;
-                    return statuses.TryGetValue(serviceName, out status) ? status : ServiceControllerStatus.Stopped;
+                    if (statuses.TryGetValue(serviceName, out status)) return status;
+                }
+                using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SYSTEM\CurrentControlSet\Services\" + serviceName))
+                {
+                    if (k == null) throw new InvalidOperationException("Service " + serviceName + " was not found on computer '.'.");
+                    return ServiceControllerStatus.Stopped;
                 }
             }
         }
@@ -53,6 +61,10 @@ namespace System.ServiceProcess
             {
                 statuses[serviceName] = ServiceControllerStatus.Stopped;
             }
+        }
+
+        public void Close()
+        {
         }
 
         public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)

@@ -23,6 +23,11 @@ public sealed class ToolHost : IDisposable
 
     public ToolHost()
     {
+        // A program's base folder ends with the separator, and the tools join file names to it
+        // (BaseDirectory + "server.ini"); the test's domain is given the same (Mono keeps it here).
+        AppDomainSetup setup = (AppDomainSetup)typeof(AppDomain).GetProperty("SetupInformationNoCopy",
+            BindingFlags.NonPublic | BindingFlags.Instance).GetValue(AppDomain.CurrentDomain);
+        setup.ApplicationBase = setup.ApplicationBase.TrimEnd('/') + "/";
         m_timer.Tick += (s, e) =>
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal && m_answered.Add(f)).ToList())

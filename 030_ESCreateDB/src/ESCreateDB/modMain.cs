@@ -108,6 +108,11 @@ namespace ESCreateDB
                     // handle before the file is used later.
                     File.Create(curPath + "\\server.ini").Close();
                 }
+                else if (transType == 0)
+                {
+                    // 新建前，清除已经存在的环境 (the old databases of this server.ini)
+                    new frmSys_DropDB().ShowDialog();
+                }
 
                 m_fSelectDB = new frmSys_SelectDB();
                 m_fSelectDB.ShowAndReturn(curPath, processName);
