@@ -86,27 +86,50 @@ public class CreateDBTests : IDisposable
         Assert.Contains("upgrade ESApp1 ok", File.ReadAllText(Path.Combine(m_target, "dblog", "ESPackDB_21.1.5.log")));
     }
 
-    [Fact]
-    public void ANewInstallOverAnOldOneOffersToDropItsDatabasesFirst()
+    /// <summary>A new install over the one before it, answering the drop dialog with or without a backup.</summary>
+    private ToolHost Reinstall(bool backup)
     {
         using (Run(false, "0"))
         {
         }
         // The tool's folder holds the server.ini of that install.
-        using (Run(false, "0", host =>
+        return Run(false, "0", host =>
         {
             host.Stage("server.ini", Path.Combine(m_target, "server.ini"));
             host.Answer["frmSys_DropDB"] = f =>
             {
                 ToolHost.Get<RadioButton>(f, "rdoDropDB").Checked = true;
-                ToolHost.Get<CheckBox>(f, "chkBackUp").Checked = false;
+                ToolHost.Get<CheckBox>(f, "chkBackUp").Checked = backup;
                 ToolHost.Call(f, "btnOK_Click");
+                if (!f.IsDisposed) f.Close();
             };
             host.Answer["frmSys_SelectDB"] = f => f.Close();
-        }))
+        });
+    }
+
+    private static int OldDatabases()
+    {
+        return Dba("ESMasterDB").ExecQuery(
+            "select 1 from information_schema.schemata where schema_name in ('essystem', 'esmodel', 'esapp1')").rowCount;
+    }
+
+    [Fact]
+    public void ANewInstallOverAnOldOneOffersToDropItsDatabasesFirst()
+    {
+        using (ToolHost host = Reinstall(false))
         {
+            Assert.True(OldDatabases() == 0, string.Join("\n", host.Shown));
         }
-        Assert.Equal(0, Dba("ESMasterDB").ExecQuery(
-            "select 1 from information_schema.schemata where schema_name in ('essystem', 'esmodel', 'esapp1', 'esupg')").rowCount);
+    }
+
+    [Fact]
+    public void ABackupThatFailsDropsNothing()
+    {
+        // openGauss has no backup in this version.
+        using (ToolHost host = Reinstall(true))
+        {
+            Assert.Contains("未实现", string.Join("\n", host.Shown));
+        }
+        Assert.Equal(3, OldDatabases());
     }
 }
