@@ -15,7 +15,8 @@ namespace CLDBCommon
     /// and tinyint to PostgreSQL's, a stored-procedure call (Name args, exec Name args, {call Name (args)})
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
-    /// enable_ignore_case_in_dquotes), and drops dbo. and with (nolock). Install gives each
+    /// enable_ignore_case_in_dquotes), and drops dbo., the linked-server mark @., and the hints
+    /// with (nolock) and (rowlock,nolock). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
     /// as SQL Server converts literals.
@@ -140,6 +141,7 @@ namespace CLDBCommon
                     prev = name;
                     continue;
                 }
+                if (At(sql, i, "(rowlock,nolock)")) { i += 16; continue; }
                 if (c == '(') depth++;
                 if (c == ')' || c == ';')
                 {
@@ -169,7 +171,8 @@ namespace CLDBCommon
                 }
                 if (wl == "dbo" && next.StartsWith(".")) { i = e + 1; continue; }
                 if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }
-                if (wl == "with" && At(sql, call, "(nolock)"))
+                if (wl == "@" && next.StartsWith(".")) { i = e + 1; continue; }
+                if (wl == "with" && (At(sql, call, "(nolock)") || At(sql, call, "(rowlock,nolock)")))
                 {
                     i = sql.IndexOf(')', e) + 1;
                     continue;

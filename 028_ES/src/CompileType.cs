@@ -351,6 +351,7 @@ public enum CESEnum_FWSendState : int {
     /// </summary>
     All = -1,
     Wait = 0,
+    Ready = Wait,
     Succ = 1,
     Fail = 2,
 }

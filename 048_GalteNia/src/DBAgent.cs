@@ -91,7 +91,10 @@ public class DBAgent
         sql = sql + @"`userlogin` VARCHAR (64), ";
         sql = sql + @"`username` VARCHAR (64), ";
         sql = sql + @"`LOGIN_IP` VARCHAR (16), ";
-        sql = sql + @"`LOGIN_PORT` INTEGER ";
+        sql = sql + @"`LOGIN_PORT` INTEGER, ";
+        sql = sql + @"`Server` VARCHAR (64), ";
+        sql = sql + @"`appdb` VARCHAR (64), ";
+        sql = sql + @"`inService` INTEGER ";
         sql = sql + @")";
 
         m_oLocalDba.ExecSql(ref sql, null, null, false, null);
@@ -132,7 +135,7 @@ public class DBAgent
         para.SetText(1, "Uid", info.Uid);
         para.SetText(2, "userlogin", info.UserLogin);
         para.SetText(3, "username", info.UserName);
-        para.SetText(4, "LOGIN_IP", info.Server);
+        para.SetText(4, "Server", info.Server);
         para.SetText(5, "appdb", info.Db);
         para.SetText(6, "LOGIN_IP", info.ClientIp);
         para.SetInt(7, "LOGIN_PORT", info.ClientPort);
@@ -363,9 +366,9 @@ public class DBAgent
         {
             if (rs.rowCount != 0)
             {
-                info = new UserInfo(rs.get_fieldsText("SESSIONID", ""), rs.get_fieldsText("userlogin", "")
-                    , rs.get_fieldsText("username", ""), rs.get_fieldsText("Server", ""), rs.get_fieldsText("LOGIN_IP", ""), rs.get_fieldsInt("LOGIN_PORT", 0)
-                    , rs.get_fieldsText("appdb", ""), rs.get_fieldsText("appsvr", ""), rs.get_fieldsInt("inService", 0) == 1);
+                info = new UserInfo(rs.get_fieldsText("SESSIONID", ""), rs.get_fieldsText("Uid", "")
+                    , rs.get_fieldsText("Server", ""), rs.get_fieldsText("appdb", ""), rs.get_fieldsText("LOGIN_IP", ""), rs.get_fieldsInt("LOGIN_PORT", 0)
+                    , rs.get_fieldsText("userlogin", ""), rs.get_fieldsText("username", ""), rs.get_fieldsInt("inService", 0) == 1);
             }
             else
             {
@@ -389,7 +392,7 @@ public class DBAgent
     {
         try
         {
-            string c1 = "SourceType,TaskId,SourceId,ImBody,ImId,UserId";
+            string c1 = "ImId,CreTime,UserId,TaskId,AppId,ImBody,SendTime,SourceType,SourceId,appdb,username,userlogin,FState,FErrDesc,FTarget,FromDisp";
             string c3 = "tbl_imq";
             string c6 = "";
 

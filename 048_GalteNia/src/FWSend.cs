@@ -26,7 +26,7 @@ public static class FWSend
             else
                 url = FWUrl.Substring(0, FWUrl.Length - 1);
             string sql = "";
-            sql += "select distinct jsmc, blnr from @.gx_cldb..t_qynb (rowlock,nolock)";
+            sql += "select distinct jsmc, psmc, zsr, yhid, sj, jzsj, szkh, lcid, lclc, blnr from @.gx_cldb..t_qynb (rowlock,nolock)";
             sql += " where lclc in ({0})";
             // The comma-separated id list becomes a quoted SQL IN list, with single quotes doubled
             // first, so "a,b" gives 'a','b'. Spaces around commas are kept inside the quotes.
@@ -148,7 +148,7 @@ public static class FWSend
 
             url += "/api/v1/Terminal/CommitBacklog";
             string sql = "";
-            sql += "select distinct a.jsmc,a.psmc,a.zsr,a.yhid,a.sj, szkh, lcid, blnr ";
+            sql += "select distinct a.jsmc,a.psmc,a.zsr,a.yhid,a.sj, a.jzsj, szkh, lcid, a.lclc, blnr ";
             sql += " from @.gx_cldb..t_qynb a with (rowlock,nolock)";
             sql += "  where lclc in ({0})";
             sql = string.Format(sql, "'" + wis.Replace("'", "''").Replace(",", "','") + "'");

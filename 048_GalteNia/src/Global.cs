@@ -1,4 +1,3 @@
-using Formula;
 
 /// <summary>
 /// 主数据库管理类

@@ -213,16 +213,16 @@ public class cSocket
 
     private string UnPack(string orgStr, string sClientKey)
     {
-        int j = orgStr.IndexOf("fa4fc51e-932c-4a2d-8bee-54a7c623d81d");
-        int i = orgStr.IndexOf("</Root>");
+        int j = orgStr.IndexOf("<Message");
+        int i = orgStr.IndexOf("</Message>");
 
         while (j != -1 && i != -1)
         {
             string sData = orgStr.Substring(j, i - j + 10);
             modMQ.Enqueue(sClientKey, sData);
             orgStr = orgStr.Substring(i + 10);
-            j = orgStr.IndexOf("fa4fc51e-932c-4a2d-8bee-54a7c623d81d");
-            i = orgStr.IndexOf("</Root>");
+            j = orgStr.IndexOf("<Message");
+            i = orgStr.IndexOf("</Message>");
         }
 
         return orgStr;

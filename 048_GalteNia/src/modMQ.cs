@@ -20,9 +20,9 @@ public class modMQ
         {
             string[] ss = clientKey.Split(':');
             cMsgInfoNew mi = new cMsgInfoNew();
+            mi.FromXml(msg);
             mi.UserInfo.ClientIp = ss[0];
             mi.UserInfo.ClientPort = int.Parse(ss[1]);
-            mi.FromXml(msg);
             q.Enqueue(mi);
         }
         catch(Exception ex)

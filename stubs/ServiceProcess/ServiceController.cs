@@ -1,5 +1,5 @@
 // Stand-in for the Windows service controller (System.ServiceProcess), which can't reach a Windows
-// service here: the members NfsSvrConfig calls to restart the file server's service. Each named
+// service here: the members NfsSvrConfig and GalteNia's modService call. Each named
 // service keeps its status for the process; Start and Stop take effect at once.
 using System;
 using System.Collections.Generic;
@@ -25,6 +25,26 @@ namespace System.ServiceProcess
         public ServiceController(string name)
         {
             serviceName = name;
+        }
+
+        public string ServiceName
+        {
+            get { return serviceName; }
+        }
+
+        /// <summary>The services this process has started or stopped.</summary>
+        public static ServiceController[] GetServices()
+        {
+            lock (statuses)
+            {
+                List<ServiceController> list = new List<ServiceController>();
+                foreach (string name in statuses.Keys) list.Add(new ServiceController(name));
+                return list.ToArray();
+            }
+        }
+
+        public void Dispose()
+        {
         }
 
         public ServiceControllerStatus Status

@@ -80,6 +80,10 @@ namespace CLDBCommon
 
         wfTodo = 3, //待办
 
+        // The IM agent's spellings of a work-flow to-do (048 DBAgent, cImq).
+        Flow = wfTodo,
+        FlowTask = wfTodo,
+
         wfDeadLine = 4, //截止时间
 
         afterImLogin = 5, //登陆成功后

@@ -6,13 +6,6 @@ using System.IO;
 using System.Net;
 using System.Net.Sockets;
 
-using CLDBCode;
-using CLConn;
-using CLBO;
-using CLDB;
-using CLBOWorkFlow;
-using esdir;
-using ImLib;
 
 namespace eS.Im.Server
 {

@@ -16,9 +16,8 @@ namespace eS.Im.Server
             {
                 try
                 {
-                    // BaseDirectory ends with a separator, so the file is looked for directly
-                    // beside the program.
-                    String strPath = AppDomain.CurrentDomain.BaseDirectory + "MbOpeninterface.xml";
+                    // The file is looked for directly beside the program.
+                    String strPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MbOpeninterface.xml");
                     if (!File.Exists(strPath))
                     {
                         throw new Exception("文件未找到！" + strPath);
