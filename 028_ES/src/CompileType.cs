@@ -862,6 +862,7 @@ public enum CESEnum_SyncScheState : int {
     Doing = 3,
 }
 public enum CESEnum_Syncop : int {
+    esopUnDefine = -1,
     esopRegist = 0,
     esopChangeServerName = 1,
 }
