@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using CESTypeConnState = BribeNex.ConnState;
 
   public class modIniFile
   {

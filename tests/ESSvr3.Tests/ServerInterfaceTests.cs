@@ -1,0 +1,62 @@
+using System;
+using System.IO;
+using CoESDBWrapperLib_x64;
+using CoESOakLib;
+using ES_Tests;
+using VelbeTra;
+using Xunit;
+
+namespace ESSvr3_Tests
+{
+    public class ServerInterfaceTests : IClassFixture<EsDatabase>
+    {
+        private readonly EsDatabase m_db;
+
+        public ServerInterfaceTests(EsDatabase db)
+        {
+            m_db = db;
+        }
+
+        /// <summary>The server's start checks the licence first and, refused, stops with the reason.</summary>
+        [Fact]
+        public void StartIsRefusedByTheLicenceCheck()
+        {
+            ESSvrInterface svr = new ESSvrInterface();
+            Assert.False(svr.Start());
+            cESOakReg reg = new cESOakReg();
+            reg.s1();
+            Assert.Equal(reg.errDescription, svr.ErrDescription);
+        }
+
+        /// <summary>A client's login on the server, tried behind the start, goes through to the version and licence check, which refuses it.</summary>
+        [Fact]
+        public void LoginOnServerIsRefusedByTheLicenceCheck()
+        {
+            ESSvrInterface svr = new ESSvrInterface();
+            string sesId, sesInfo, delSessions;
+            Assert.False(svr.LoginOnServer(m_db.LoginInfo("admin", "Pw-12345"), "127.0.0.1", out sesId, out sesInfo, out delSessions));
+            string serverVersion;
+            cESDBWrapperRegClass check = new cESDBWrapperRegClass();
+            check.RegVerLogin("", "", "", out serverVersion);
+            Assert.Contains(check.errDescription, svr.ErrDescription);
+        }
+
+        /// <summary>042: server.ini's server and database settings go into the connection state, as one read before login.</summary>
+        [Fact]
+        public void ServerIniIsReadIntoTheConnectionState()
+        {
+            string ini = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini");
+            CESTypeConnState st = new CESTypeConnState();
+            st.loginInfo.sesId = "old";
+            Assert.True(modIniFile.ReadIni_(ref st, ini));
+            Assert.Equal("127.0.0.1", st.server);
+            Assert.Equal(7777, st.port);
+            Assert.Equal(5432, st.dbPort);
+            Assert.Equal(CLDBCommon.DBMSTypes.PostgreSQL, st.dbmsType);
+            Assert.Equal("postgres", st.uid);
+            Assert.Equal("", st.loginInfo.sesId);
+            Assert.Equal(1, st.assigned);
+            Assert.False(modIniFile.ReadIni_(ref st, ini + ".missing"));
+        }
+    }
+}
