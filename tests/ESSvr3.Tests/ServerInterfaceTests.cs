@@ -32,9 +32,10 @@ namespace ESSvr3_Tests
         [Fact]
         public void LoginOnServerIsRefusedByTheLicenceCheck()
         {
+            ESUser u = m_db.NewUser("Pw-12345");
             ESSvrInterface svr = new ESSvrInterface();
             string sesId, sesInfo, delSessions;
-            Assert.False(svr.LoginOnServer(m_db.LoginInfo("admin", "Pw-12345"), "127.0.0.1", out sesId, out sesInfo, out delSessions));
+            Assert.False(svr.LoginOnServer(m_db.LoginInfo(u.Login, "Pw-12345"), "127.0.0.1", out sesId, out sesInfo, out delSessions));
             string serverVersion;
             cESDBWrapperRegClass check = new cESDBWrapperRegClass();
             check.RegVerLogin("", "", "", out serverVersion);
