@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using CoESDBWrapperLib_x64;
 using CoESOakLib;
@@ -17,15 +18,21 @@ namespace ESSvr3_Tests
             m_db = db;
         }
 
-        /// <summary>The server's start checks the licence first and, refused, stops with the reason.</summary>
+        /// <summary>The example host starts the server as the native host does: the licence check refuses, and it stops with the reason.</summary>
         [Fact]
-        public void StartIsRefusedByTheLicenceCheck()
+        public void HostStopsWhereTheLicenceCheckRefusesTheStart()
         {
-            ESSvrInterface svr = new ESSvrInterface();
-            Assert.False(svr.Start());
+            Process host = Process.Start(new ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ESServerHost.exe"))
+            {
+                UseShellExecute = false,
+                RedirectStandardError = true
+            });
+            string err = host.StandardError.ReadToEnd();
+            host.WaitForExit();
+            Assert.Equal(1, host.ExitCode);
             cESOakReg reg = new cESOakReg();
             reg.s1();
-            Assert.Equal(reg.errDescription, svr.ErrDescription);
+            Assert.Contains(reg.errDescription, err);
         }
 
         /// <summary>A client's login on the server, tried behind the start, goes through to the version and licence check, which refuses it.</summary>
