@@ -7,7 +7,6 @@ namespace ESSvr3 {
   using System.Threading;
   using System.Xml;
   using CLDBCommon;
-  using CoESDBWrapperLib;
 
   [Guid("C2E20A49-6A63-4E9B-B6D3-E147A9AEB898"),
   ClassInterface(ClassInterfaceType.AutoDual),
