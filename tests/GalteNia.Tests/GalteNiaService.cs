@@ -12,7 +12,8 @@ namespace GalteNia_Tests
 {
     /// <summary>
     /// GalteNia's tables made afresh (DBScripts/GalteNia.sql) with the IM server on a free port, a work item
-    /// waiting for the to-do system, an application database (its users and the to-do source gx_cldb), a
+    /// waiting for the to-do system and one it refuses, an application database (its users and the to-do source
+    /// gx_cldb), a
     /// stand-in on 127.0.0.1:8090 for the to-do system and the mobile open interface, and then the service
     /// started as the README starts it: mono-service GalteNia.exe.
     /// </summary>
@@ -32,7 +33,7 @@ namespace GalteNia_Tests
             Exec(im, script + "; truncate tbl_imserver, tbl_imq, tbl_imq_bak, tbl_fwsetting, FW, FWBAK, tbl_wxddapp");
             Exec(im, "insert into tbl_imserver values (1, 7777, " + ImPort + ")");
             Exec(im, "insert into tbl_fwsetting values ('ES', 'http://127.0.0.1:8090/fw/', 1)");
-            Exec(im, "insert into FW (FNOTIFYID, FDB, FTODOWIS) values (100, '" + AppDb + "', 'WI100')");
+            Exec(im, "insert into FW (FNOTIFYID, FDB, FTODOWIS) values (100, '" + AppDb + "', 'WI100'), (101, '" + AppDb + "', 'WI101')");
             Exec(im, "insert into tbl_wxddapp values (5)");
 
             IDBAccessor server = new cDBAccessorCreator().CreateAccessor("127.0.0.1", 7777, null, "postgres", "", DBMSTypes.PostgreSQL, true, false, "", null);
@@ -44,7 +45,8 @@ namespace GalteNia_Tests
                 + AppDb + ".tbl_user values (7, 'u7'), (8, 'u8')");
             Exec(app, "create table gx_cldb.t_qynb (jsmc varchar, psmc varchar, zsr int, yhid int, sj timestamp, jzsj timestamp,"
                 + " szkh varchar, lcid int, lclc varchar, blnr varchar); insert into gx_cldb.t_qynb values"
-                + " ('Approve order 12', 'Sales', 8, 7, localtimestamp, localtimestamp, 'ACME', 3, 'WI100', 'order')");
+                + " ('Approve order 12', 'Sales', 8, 7, localtimestamp, localtimestamp, 'ACME', 3, 'WI100', 'order'),"
+                + " ('Approve order 13', 'Sales', 8, 7, localtimestamp, localtimestamp, 'ACME', 3, 'WI101', 'refused')");
 
             m_http.Prefixes.Add("http://127.0.0.1:8090/");
             m_http.Start();
@@ -83,7 +85,7 @@ namespace GalteNia_Tests
             Assert.True(false, "timed out: " + what);
         }
 
-        /// <summary>The stand-in: records each request (path and body) and answers 200 with an empty body.</summary>
+        /// <summary>The stand-in: records each request (path and body) and answers 200 with an empty body, or 500 to an item of business "refused".</summary>
         private void Serve()
         {
             while (m_http.IsListening)
@@ -93,6 +95,7 @@ namespace GalteNia_Tests
                     HttpListenerContext c = m_http.GetContext();
                     string body = new StreamReader(c.Request.InputStream).ReadToEnd();
                     lock (Requests) Requests.Add(c.Request.Url.AbsolutePath + " " + body);
+                    if (body.Contains("\"bizid\": \"refused\"")) c.Response.StatusCode = 500;
                     c.Response.Close();
                 }
                 catch (Exception) { }

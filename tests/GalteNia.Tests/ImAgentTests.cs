@@ -59,6 +59,27 @@ namespace GalteNia_Tests
             GalteNiaService.WaitFor(() => { using (IESRecordset rs = m_svc.Im().ExecQuery("select FSENDSTATE from FWBAK where FNOTIFYID = 100")) return !rs.eof && rs.get_fieldsInt("FSENDSTATE", 0) == 1; }, "FW row moved to FWBAK");
         }
 
+        /// <summary>A work item that the to-do system refuses stays in FW, failed, with the reason.</summary>
+        [Fact]
+        public void WorkItemThatCannotBePushedStaysWaitingWithItsError()
+        {
+            GalteNiaService.WaitFor(() => { using (IESRecordset rs = m_svc.Im().ExecQuery("select FSENDSTATE, FSENDRESULT from FW where FNOTIFYID = 101")) return !rs.eof && rs.get_fieldsInt("FSENDSTATE", 0) == 2 && rs.get_fieldsText("FSENDRESULT", "").StartsWith("FW提交待办失败"); }, "FW row 101 failed");
+            using (IESRecordset rs = m_svc.Im().ExecQuery("select 1 from FWBAK where FNOTIFYID = 101"))
+                Assert.True(rs.eof);
+        }
+
+        /// <summary>A message for a user with no client online stays queued for that user.</summary>
+        [Fact]
+        public void MessageForAnOfflineUserStaysQueued()
+        {
+            GalteNiaService.Exec(m_svc.Im(), "insert into tbl_imq (UserId, ImBody, SourceType, FTarget) values (99, 'later', 8, 0)");
+            System.Threading.Thread.Sleep(3000);
+            using (IESRecordset rs = m_svc.Im().ExecQuery("select 1 from tbl_imq where ImBody = 'later'"))
+                Assert.False(rs.eof);
+            using (IESRecordset rs = m_svc.Im().ExecQuery("select 1 from tbl_imq_bak where ImBody = 'later'"))
+                Assert.True(rs.eof);
+        }
+
         /// <summary>A reminder queued for an application that takes WeChat/DingTalk notices goes to the mobile open interface.</summary>
         [Fact]
         public void ReminderForAnAppGoesToTheMobileOpenInterface()
