@@ -426,7 +426,7 @@ L_CommitTrans:
 
         ' One call reserves newCount consecutive ids, which are then handed out in list order. For
         ' example, with startId 500 and three new items, they get 500, 501 and 502.
-        startId = Me.DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdAuthId, newCount)
+        startId = Me.DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdAuthId, newCount)
         If Not m_err.CheckExecIsOk(Me.DBPub) Then Return False
 
         offset = 0

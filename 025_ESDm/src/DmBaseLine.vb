@@ -137,7 +137,7 @@ Public Class DmBaseLine
         Try
             Dim baseLineId As Integer
 
-            baseLineId = Me.DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdDmBaseLineId, 1)
+            baseLineId = Me.DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdDmBaseLineId, 1)
             ' Parameters are positional, so the index runs 0 to 4 in the same order as the
             ' columns.
             Dim i As Integer = -1

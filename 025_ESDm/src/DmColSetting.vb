@@ -16,7 +16,7 @@ Public Class DmColSetting
     Public Sub New()
     End Sub
 
-    Public Sub New(ByVal colKey As String, ByVal userId As Integer, ByVal orderNo As Integer, ByVal showCol As Integer, ByVal sorting As Integer)
+    Public Sub New(ByVal colKey As String, ByVal userId As Integer, ByVal orderNo As Integer, ByVal showCol As Integer, Optional ByVal sorting As Integer = 0)
         Init(colKey, userId, orderNo, showCol, sorting)
     End Sub
 
@@ -157,7 +157,7 @@ Public Class DmColSetting
 
             Case "OPERATE_TIME"
                 colName = ResourceExternal.LoadResString("R57807", "更新时间")
-                defaultIndex = CESEnum_DOCCOLS_DM.UpdateTime
+                defaultIndex = CESEnum_DOCCOLS_DM.OperateTime
 
             Case "LOCAL_PATH"
                 colName = ResourceExternal.LoadResString("R57808", "本地副本")

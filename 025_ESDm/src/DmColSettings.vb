@@ -7,7 +7,7 @@ Imports ESCore.ErrHandler
 Imports ESCore.Converter
 
 Public Class DmColSettings
-    Inherits ESCore.Bos(Of DmColSetting)
+    Inherits Bos(Of DmColSetting)
 
     ''' <summary>
     ''' Number of columns a complete stored layout must have. It matches the nine defaults built in

@@ -1441,7 +1441,7 @@ Public Class DmDoc
     Private Function InitVarBeforeAdd() As Boolean
         ' A preset id is kept; a new one is drawn only when m_iDocId is 0.
         If m_iDocId = 0 Then
-            m_iDocId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdDmDocId, 1)
+            m_iDocId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdDmDocId, 1)
             If Not m_err.CheckExecIsOk(DBPub.err) Then
                 Return False
             End If
@@ -1572,7 +1572,7 @@ Public Class DmDoc
         ' The doc id and revision prefix keeps the revisions of one document apart, and equal
         ' names in different documents apart too. kProFile names pass through ProFileNameNoVer
         ' first.
-        Return docId.ToString() & "_" & revision.ToString() & "_" & IIf(m_iCaxDocType = CLDBCommon.CAXDocType.kProFile, PubFunc.ProFileNameNoVer(fileName), fileName)
+        Return docId.ToString() & "_" & revision.ToString() & "_" & IIf(m_iCaxDocType = CaxDocTypeDm.ctdmProe, PubFunc.ProFileNameNoVer(fileName), fileName)
     End Function
 
     Private Function DownloadFile(ByVal repositoryId As Integer, ByVal localFolder As String, ByVal localFileName As String, ByVal relativePhyPath As String) As Boolean
@@ -1728,7 +1728,7 @@ Public Class DmDoc
     Private Function AddDmDocHistory(ByVal dba As IDBAccessor, ByVal historyURL As String) As Boolean
         ' A new FILE_ID is drawn only when m_iFileId is 0; otherwise the current value is used.
         If m_iFileId = 0 Then
-            m_iFileId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdDmFileId, 1)
+            m_iFileId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdDmFileId, 1)
             If Not m_err.CheckExecIsOk(DBPub.err) Then
                 Return False
             End If
@@ -1961,8 +1961,8 @@ Public Class DmDoc
     Private Sub NewLogAdd(Optional ByVal desc As String = "")
         Dim log As New DmLog(m_oConnState)
 
-        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1020), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC,
-                    CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_ADD, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1021), m_sDocName, m_sFilenameUser, m_sPathName),
+        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1020), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc,
+                    CESENUM_DMLOG_OPTYPE.kDmLogOpAdd, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1021), m_sDocName, m_sFilenameUser, m_sPathName),
                     m_iRepositoryId, m_sPathId, , m_iRevision)
     End Sub
 
@@ -1970,8 +1970,8 @@ Public Class DmDoc
     Private Sub NewLogRename(ByVal newName As String, ByVal newFileName As String, Optional ByVal desc As String = "")
         Dim log As New DmLog(m_oConnState)
 
-        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1022), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC,
-            CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_RENAME, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1023), m_sDocName, m_sFilenameUser, newName, newFileName, m_sVersion, m_sPathName),
+        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1022), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc,
+            CESENUM_DMLOG_OPTYPE.kDmLogOpUpdate, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1023), m_sDocName, m_sFilenameUser, newName, newFileName, m_sVersion, m_sPathName),
             m_iRepositoryId, m_sPathId, , m_iRevision)
     End Sub
 
@@ -1979,8 +1979,8 @@ Public Class DmDoc
     Private Sub NewLogCheckOut(Optional ByVal desc As String = "")
         Dim log As New DmLog(m_oConnState)
 
-        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1024), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC,
-            CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_CHECKOUT, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1025), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
+        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1024), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc,
+            CESENUM_DMLOG_OPTYPE.kDmLogOpCheckOut, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1025), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
             m_iRepositoryId, m_sPathId, , m_iRevision)
     End Sub
 
@@ -1988,8 +1988,8 @@ Public Class DmDoc
     Private Sub NewLogCheckIn(Optional ByVal desc As String = "")
         Dim log As New DmLog(m_oConnState)
 
-        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1026), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC,
-            CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_CHECKIN, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1027), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
+        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1026), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc,
+            CESENUM_DMLOG_OPTYPE.kDmLogOpCheckIn, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1027), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
             m_iRepositoryId, m_sPathId, , m_iRevision)
     End Sub
 
@@ -1997,8 +1997,8 @@ Public Class DmDoc
     Private Sub NewLogCancelCheckout(Optional ByVal desc As String = "")
         Dim log As New DmLog(m_oConnState)
 
-        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1028), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC,
-            CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_UNDOCHECKOUT, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1029), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
+        log.SaveNewLog(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1028), desc, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc,
+            CESENUM_DMLOG_OPTYPE.kDmLogOpCancelCheckOut, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1029), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
             m_iRepositoryId, m_sPathId, , m_iRevision)
     End Sub
 
@@ -2013,7 +2013,7 @@ Public Class DmDoc
     End Sub
 
     Friend Sub PushLogDelete(ByVal log As DmLog)
-        log.Add(New DmLogDetail("", 0, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_DROPOBJ,
+        log.Add(New DmLogDetail("", 0, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete,
                                 m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1030), m_sDocName, m_sFilenameUser, m_sVersion, m_sPathName),
                                 m_iRepositoryId, m_sPathId, "", m_iRevision))
     End Sub
@@ -2027,7 +2027,7 @@ Public Class DmDoc
     End Sub
 
     Friend Sub PushLogChangeFolder(ByVal log As DmLog)
-        log.Add(New DmLogDetail("", 0, m_iDocId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DOC, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_MOVE,
+        log.Add(New DmLogDetail("", 0, m_iDocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpChangeFolder,
                                 m_err.GetErrMsg(ResourceExternal.LoadResString("R0", "转移文档 @ 到目录 @"), m_sDocName, m_sFolderName),
                                 m_iRepositoryId, m_sPathId, "", m_iRevision))
     End Sub

@@ -615,7 +615,7 @@ Public Class DmFolder
         ' sequence.
         If m_iFolderId = 0 Then
             '未指定文件夹ID
-            m_iFolderId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdDmFolderId, 1)
+            m_iFolderId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdDmFolderId, 1)
             If Not m_err.CheckExecIsOk(DBPub) Then
                 Return False
             End If
@@ -730,7 +730,7 @@ Public Class DmFolder
             ptStr =
                 IIf(String.IsNullOrEmpty(m_sParentPathId), ".", m_sParentPathId) & m_iFolderId.ToString & "."
             log.SaveNewLog(ResourceExternal.LoadResString("R1036"), "", m_iFolderId,
-                           CESENUM_DMLOG_OBJTYPE.kObjIsFolder, CESENUM_DMLOG_OPTYPE.kDmLogOpInsert,
+                           CESENUM_DMLOG_OBJTYPE.kObjIsFolder, CESENUM_DMLOG_OPTYPE.kDmLogOpAdd,
                            m_err.GetErrMsg(ResourceExternal.LoadResString("R1037"), m_sFolderName, m_sParentPathName),
                            m_iRepositoryId, ptStr)
 

@@ -110,7 +110,7 @@ Public Class DmLog
         m_iAppNo = m_oConnState.loginInfo.appNo
         ' An id is generated only when none is set, so a log id passed by the caller is kept.
         If String.IsNullOrEmpty(m_sLogId) Then
-            m_sLogId = Me.DBPub.GetSysId_s(m_oDba, CESENUM_SYSID.kSysIdLogId)
+            m_sLogId = Me.DBPub.GetSysId_s(m_oDba, CESENUM_SYSID.SysIdLogId)
             If m_err.CheckExecIsOk(Me.DBPub.err) = False Then
                 Exit Function
             End If
@@ -222,7 +222,7 @@ Public Class DmLogDetail
     End Sub
 End Class
 Public Class DmLogs
-    Inherits ESCore3.Bo
+    Inherits Bo
     Public Sub New(ByVal connState As CESTypeConnState, Optional ByVal otherDb As String = "")
         MyBase.New(connState, otherDb)
     End Sub

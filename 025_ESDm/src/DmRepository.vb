@@ -542,7 +542,7 @@ Public Class DmRepository
             ' These also fill the fileNum and fileSize properties, which Init resets to 0 and "0
             ' Bytes".
             m_iFileNum = rs.fieldsInt(0)
-            m_sFileSize = GetFileSizeSpec(rs.fieldsInt(1), rs.fieldsInt(2), rs.fieldsInt(3))
+            m_sFileSize = Pubfunc.GetFileSizeSpec(rs.fieldsInt(1), rs.fieldsInt(2), rs.fieldsInt(3))
             ' Example: SIZE_G=1, SIZE_M=2, SIZE_B=3 gives 1*1048576 + 2*1024 + 3 = 1050627. BackUp
             ' and the copy methods compare this value against freeSpace / 1024.
             totalSize = rs.fieldsInt(1) * 1024 * 1024 + rs.fieldsInt(2) * 1024 + rs.fieldsInt(3)
@@ -822,7 +822,7 @@ Public Class DmRepository
         '2. 插入文档库表
         '先得到一个id
         If m_iRepositoryId = 0 Then
-            m_iRepositoryId = MyBase.DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdDmRepoId, 1)
+            m_iRepositoryId = MyBase.DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdDmRepoId, 1)
             If Not m_err.CheckExecIsOk(MyBase.DBPub) Then
                 Return False
             End If
@@ -1061,7 +1061,7 @@ Public Class DmRepository
 
         If Not m_bExistsDb Then
             ob.SaveNewLog(ResourceExternal.LoadResString("R1045"), "", m_iRepositoryId, _
-                    CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpInsert, m_err.GetErrMsg(ResourceExternal.LoadResString("R1046"), m_sName), m_iRepositoryId, "." & CStr(m_iFolderId) & ".", "", 0)
+                    CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpAdd, m_err.GetErrMsg(ResourceExternal.LoadResString("R1046"), m_sName), m_iRepositoryId, "." & CStr(m_iFolderId) & ".", "", 0)
         Else
             sInfo = ResourceExternal.LoadResString("R1047")
             If m_sName <> m_sOldName Then

@@ -533,7 +533,7 @@ Public Class NfsWrapper
             ' GetRepository may already have copied a more specific error from the repository
             ' lookup. The generic not-found message is used only when none was recorded.
             If Me.m_err.HasError = False Then
-                Me.m_err.SetError(-1, Me.m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), New Object() {repositoryId}), "")
+                Me.m_err.SetError(-1, Me.m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), CStr(repositoryId)), "")
             End If
 
             Return False

@@ -1,4 +1,4 @@
-Namespace ESDm
+Namespace Global.ESDm
 ''' <summary>
 ''' List with optional key and name indexes that map each key or name to its current position; every
 ''' change to the list must rebuild them.

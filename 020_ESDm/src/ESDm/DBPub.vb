@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 Imports CLDBCommon
 Imports ESCore
 
-Namespace ESDm
+Namespace Global.ESDm
 ''' <summary>
 ''' Database helpers that report failures through the error properties instead of throwing.
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace ESDm
+Namespace Global.ESDm
 ''' <summary>
 ''' Within a section, each area takes its own hundred: Folder 20001, Repository 20101, NFS 20201 and
 ''' so on up to EsMbTmp at 21100. A new area should take the next free hundred, 21200.
