@@ -10,7 +10,7 @@ Imports CLDBCommon
 ''' deletes them.
 ''' </summary>
 Public Class EsMbListItemGrid
-    Inherits Bo
+    Inherits ESDm.Bo
 
     Private m_iListItemId As Integer = 0 'PK
     Private m_iFldIndex As Integer = 0 'PK

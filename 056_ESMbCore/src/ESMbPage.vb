@@ -8,7 +8,7 @@ Imports CLDBCommon
 ''' A dashboard page. Save only inserts, and a page already stored in the database is left as it is.
 ''' </summary>
 Public Class EsMbPage
-    Inherits Bo
+    Inherits ESDm.Bo
 
 
     Private m_iPageId As Integer = 0 'PK

@@ -440,7 +440,7 @@ Public Class EsMbFunc
     ''' </summary>
     Private Function Add(ByVal dba As CLDBCommon.IDBAccessor) As Boolean
         If m_iFuncId = 0 Then
-            m_iFuncId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.kSysIdMbFuncId)
+            m_iFuncId = DBPub.GetSysId(m_oDba, CESEnum_SysId.SysIdMbFuncId)
             If Not m_err.CheckExecIsOk(DBPub) Then
                 Return False
             End If

@@ -6,7 +6,7 @@ Imports ESCore
 ''' is decided by m_bExistsDb, which Init sets and FromXml does not change.
 ''' </summary>
 Public Class EsMbListItem
-    Inherits Bo
+    Inherits ESDm.Bo
 
     Public Sub New(ByVal connState As CESTypeConnState, Optional ByVal otherDb As String = "")
         MyBase.New(connState, otherDb)
@@ -335,7 +335,7 @@ Public Class EsMbListItem
 
         ' An id of 0 means "not yet assigned". Any other id is inserted exactly as it is.
         If m_iListItemId = 0 Then
-            m_iListItemId = DBPub.GetSysId(m_oDba, ESCore.CESENUM_SYSID.SysIdMbListItemId, 1)
+            m_iListItemId = DBPub.GetSysId(m_oDba, CESENUM_SYSID.SysIdMbListItemId, 1)
             If Not m_err.CheckExecIsOk(DBPub) Then Return False
         End If
         ' Parameter slots must run 0, 1, 2… in the order they are set. Starting at -1 and
@@ -602,7 +602,7 @@ Public Class EsMbListItem
     End Function
 
 
-    Public Function FromXml(ByRef node As XmlElement, ByVal iListId As Integer, ByVal tabs As ESCore.ESRtTables, Optional ByVal stdList As ESCore.ESStdList = Nothing) As Boolean
+    Public Function FromXml(ByRef node As XmlElement, ByVal iListId As Integer, ByVal tabs As ESRtTables, Optional ByVal stdList As ESStdList = Nothing) As Boolean
 
         Try
             ' A missing node counts as success, and nothing is saved.
@@ -721,7 +721,7 @@ Public Class EsMbListItem
     ''' with id 3 and field "Qty" with id 5 turns "{T1.Qty}" into "{3.5}". Names that match no
     ''' table field are left untouched.
     ''' </summary>
-    Private Function GetCustomContentInnerSpec(ByVal content As String, ByVal tabs As ESCore.ESRtTables) As String
+    Private Function GetCustomContentInnerSpec(ByVal content As String, ByVal tabs As ESRtTables) As String
         ' Empty or Nothing content yields "", never Nothing.
         If String.IsNullOrEmpty(content) Then Return ""
 
@@ -737,9 +737,9 @@ Public Class EsMbListItem
         Dim n As Integer
         Dim oldFld As String
         Dim newFld As String
-        Dim oField As ESCore.ESRtField
+        Dim oField As ESRtField
         Dim iFieldNum As Integer
-        Dim otab As ESCore.ESRtTable
+        Dim otab As ESRtTable
         Dim iTableId As Integer
         Dim strTableName As String
 

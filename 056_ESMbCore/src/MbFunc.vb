@@ -176,7 +176,7 @@ Public Class EsMbFuncs
 
             node1 = xmldoc.CreateElement("MbModule")
             node2 = xmldoc.CreateElement("MbFuncs2")
-            Dim obj1 As ESMbCore.EsMbFunc
+            Dim obj1 As EsMbFunc
             For Each obj1 In Me.List
                 Dim aiLinkId As String = obj1.linkId
                 If Not obj1.ToXml2(txml) Then
