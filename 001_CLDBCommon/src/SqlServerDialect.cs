@@ -95,6 +95,10 @@ namespace CLDBCommon
             @"^\s*(?:(exec|execute|call)\s+)?([A-Za-z_][\w\.]*)(?:\s*\((.*)\)|\s+(.*?))?\s*;?\s*$",
             System.Text.RegularExpressions.RegexOptions.Singleline | System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
+        private static readonly System.Text.RegularExpressions.Regex s_delete = new System.Text.RegularExpressions.Regex(
+            @"\G\s+(?!from\b)([A-Za-z_][\w\.]*)\s+(?:from\s+([A-Za-z_]))?",
+            System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+
         /// <summary>
         /// A statement that only calls a stored procedure, in the form each DBMS branch writes it
         /// (SQL Server's "Name args" and "exec Name args", ODBC's "{call Name (args)}", openGauss's
@@ -166,6 +170,12 @@ namespace CLDBCommon
                     i = k;
                     prev = wl;
                     continue;
+                }
+                if (wl == "delete" && prev == "")
+                {
+                    // T-SQL's "delete T where …" and "delete a from T a where …" take FROM first.
+                    System.Text.RegularExpressions.Match d = s_delete.Match(sql, e);
+                    if (d.Success) { sb.Append("delete from "); i = d.Groups[2].Success ? d.Groups[2].Index : d.Groups[1].Index; prev = "from"; continue; }
                 }
                 if (wl == "dbo" && next.StartsWith(".")) { i = e + 1; continue; }
                 if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }
