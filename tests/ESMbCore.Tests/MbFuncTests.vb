@@ -7,6 +7,13 @@ Public Class MbFuncTests
         Me.db = db
     End Sub
 
+    ''' <summary>A user of the application; the menu takes only the user's id.</summary>
+    Private Function User() As ESUser
+        Static n As Integer = 990000 + New Random().Next(9999) * 10
+        n += 1
+        Return New ESUser With {.Id = n, .Login = db.Unique("u")}
+    End Function
+
     Private Function NewFunc(rtId As String) As EsMbFunc
         Dim f As New EsMbFunc(db.App)
         f.Init(0, db.Unique("FN"), db.Unique("Func"), 0, rtId, EsMbConst.Enum_FuncOpType.fill)
@@ -15,8 +22,8 @@ Public Class MbFuncTests
 
     <Fact>
     Public Sub UsersMenuHoldsTheFunctionsOfTemplatesTheyMayFill()
-        Dim allowed As ESUser = db.NewUser("Pw-12345")
-        Dim other As ESUser = db.NewUser("Pw-12345")
+        Dim allowed As ESUser = User()
+        Dim other As ESUser = User()
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(db.As(allowed), table)
         EsDatabase.Exec(db.Dba(), String.Format("insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R, C) values ({0}, {1}, {2}, 0, 1, 1)", tmp.ObjId * 10, tmp.ObjId, allowed.Id))

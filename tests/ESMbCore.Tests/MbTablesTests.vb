@@ -9,7 +9,7 @@ Public Class MbTablesTests
 
     <Fact>
     Public Sub TablesCopiedFromTheTemplateAreSavedAndReadBack()
-        Dim u As ESUser = db.NewUser("Pw-12345")
+        Dim u As New ESUser With {.Id = 990000 + New Random().Next(9999), .Login = db.Unique("u")}
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(db.As(u), table)
         Dim rtTables As New ESRtTables()

@@ -3516,11 +3516,11 @@ from ES_MbFunc a
 -- ES_v_MbFuncUser: a user's mobile functions, those whose template (LinkType 0) the user may read or fill, by a right
 -- of the user or of one of the user's roles (ES_Acl).
 create or replace view ES_v_MbFuncUser as
-select distinct f.*, u.UserId
+select distinct f.*, coalesce(ur.UserId, a.UserId) as UserId
 from ES_v_MbFunc f
 join ES_Tmp t on t.RtId = f.LinkId
 join ES_Acl a on a.ObjId = t.ObjId and (a.R = 1 or a.C = 1)
-join ES_User u on u.UserId = a.UserId or u.UserId in (select ur.UserId from ES_UserRole ur where ur.RoleId = a.RoleId)
+left join ES_UserRole ur on ur.RoleId = a.RoleId
 where f.LinkType = 0
 ;
 -- ES_v_MbKpi: the code names no source for IconProp; NULL here.
