@@ -24,8 +24,11 @@ Public Class MbFuncTests
     Public Sub UsersMenuHoldsTheFunctionsOfTemplatesTheyMayFill()
         Dim allowed As ESUser = User()
         Dim other As ESUser = User()
-        Dim table As ESRtTable = Nothing
-        Dim tmp As cTmp = db.NewTemplate(db.As(allowed), table)
+        Dim repo As New cTmpRepo()
+        repo.Connect(db.As(allowed), "", "")
+        Dim tmp As New cTmp With {.Name = db.Unique("Orders")}
+        tmp.No = tmp.Name
+        Assert.True(repo.Add(tmp, ""), repo.ErrDescription)
         EsDatabase.Exec(db.Dba(), String.Format("insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R, C) values ({0}, {1}, {2}, 0, 1, 1)", tmp.ObjId * 10, tmp.ObjId, allowed.Id))
         Dim f As EsMbFunc = NewFunc(tmp.RtId)
         Assert.True(f.Save(), f.ErrDescription)
