@@ -1,0 +1,67 @@
+''' <summary>A repository on the file server (ClESNfs stand-in, files under ESNFS_ROOT), its folder tree and folder rights.</summary>
+<Collection("ES database")>
+Public Class RepositoryTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+        Environment.SetEnvironmentVariable("ESNFS_ROOT", IO.Path.Combine(IO.Path.GetTempPath(), "ESDm.Tests.nfs"))
+    End Sub
+
+    Private Function User() As ESUser
+        Static n As Integer = 980000 + New Random().Next(9999) * 10
+        n += 1
+        Return New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n}
+    End Function
+
+    <Fact>
+    Public Sub RepositoryWithAFolderTreeAndFolderRights()
+        Dim manager As ESUser = User()
+        Dim reader As ESUser = User()
+        Dim st As CESTypeConnState = db.As(manager)
+        Dim repo As New DmRepository(st)
+        IO.Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath("D:\dm"))
+        Dim path As String = "D:\dm\" & db.Unique("repo")
+        repo.Init(0, 0, db.Unique("Repo"), "127.0.0.1", 7777, "nfs", "", path)
+        Assert.True(repo.Save(), repo.ErrDescription)
+        Assert.True(IO.Directory.Exists(ClESNfs.NFS_Cmd.LocalPath(path & "\trunk")))
+
+        Dim docs As New DmFolder(st)
+        docs.Init(0, "Docs", repo.folderId)
+        Assert.True(docs.Save(), docs.ErrDescription)
+        Dim drawings As New DmFolder(st)
+        drawings.Init(0, "Drawings", docs.folderId)
+        Assert.True(drawings.Save(), drawings.ErrDescription)
+        Dim again As New DmFolder(st)
+        again.Init(0, "Drawings", docs.folderId)
+        Assert.False(again.CheckNameIsUnique())
+
+        Dim read As New DmFolder(st)
+        Assert.True(read.GetOne(drawings.folderId), read.ErrDescription)
+        Assert.Equal("." & repo.folderId & "." & docs.folderId & "." & drawings.folderId & ".", read.pathId)
+        Assert.Equal(repo.name & "\Docs\Drawings", read.pathName)
+        Assert.Equal(repo.repositoryId, read.repositoryId)
+
+        ' The repository's creator manages it; a reader given read rights on Docs reads Drawings below it once
+        ' Drawings inherits.
+        Dim useAuth As New DmFolderUseAuth(False, False)
+        Assert.True(read.GetUseAuth(useAuth, manager.Id), read.ErrDescription)
+        Assert.True(useAuth.r AndAlso useAuth.w AndAlso useAuth.m)
+        Assert.True(read.GetUseAuth(useAuth, reader.Id), read.ErrDescription)
+        Assert.False(useAuth.r)
+
+        Assert.True(docs.GetAuthOnDesign(), docs.ErrDescription)
+        docs.auth.Add(New DmAuth(0, docs.folderId, 1, reader.Id, 0, 0, "", True, False))
+        Assert.True(docs.SaveAuth(), docs.ErrDescription)
+        Assert.True(read.GetUseAuth(useAuth, reader.Id), read.ErrDescription)
+        Assert.False(useAuth.r)
+        ' A folder with no rights of its own takes those of the folders above it.
+        Assert.True(read.GetAuthOnDesign(), read.ErrDescription)
+        read.auth.Clear()
+        read.Inherit_Super = 1
+        Assert.True(read.SaveAuth(), read.ErrDescription)
+        Assert.True(read.GetUseAuth(useAuth, reader.Id), read.ErrDescription)
+        Assert.True(useAuth.r)
+        Assert.False(useAuth.w)
+    End Sub
+End Class
