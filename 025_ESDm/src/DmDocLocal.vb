@@ -134,9 +134,9 @@ Public Class DmDocLocal
             cESP.SetInt(0, "DOC_ID", docId)
             ' A revision of zero or less matches any stored revision.
             If revision > 0 Then
-                cESP.SetInt(0, "REVISION", revision)
+                cESP.SetInt(cESP.count, "REVISION", revision)
             End If
-            cESP.SetInt(0, "USER_ID", userId)
+            cESP.SetInt(cESP.count, "USER_ID", userId)
 
             Dim oRs As IESRecordset = m_oDba.SelectTable("ES_DMDOC_LOCAL", Join(New String() {"LOCAL_PATH", "CRC", "CHECKOUT_KK", "REVISION"}, ","), cESP, "CHECKOUT_KK desc")
 

@@ -8,10 +8,19 @@ Public Class RepositoryTests
         Environment.SetEnvironmentVariable("ESNFS_ROOT", IO.Path.Combine(IO.Path.GetTempPath(), "ESDm.Tests.nfs"))
     End Sub
 
-    Private Function User() As ESUser
+    Friend Function User() As ESUser
         Static n As Integer = 980000 + New Random().Next(9999) * 10
         n += 1
         Return New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n}
+    End Function
+
+    ''' <summary>A repository saved as the repository dialog saves one, under D:\dm on the file server.</summary>
+    Friend Function NewRepository(st As CESTypeConnState) As DmRepository
+        IO.Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath("D:\dm"))
+        Dim repo As New DmRepository(st)
+        repo.Init(0, 0, db.Unique("Repo"), "127.0.0.1", 7777, "nfs", "", "D:\dm\" & db.Unique("repo"))
+        Assert.True(repo.Save(), repo.ErrDescription)
+        Return repo
     End Function
 
     <Fact>
@@ -19,12 +28,8 @@ Public Class RepositoryTests
         Dim manager As ESUser = User()
         Dim reader As ESUser = User()
         Dim st As CESTypeConnState = db.As(manager)
-        Dim repo As New DmRepository(st)
-        IO.Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath("D:\dm"))
-        Dim path As String = "D:\dm\" & db.Unique("repo")
-        repo.Init(0, 0, db.Unique("Repo"), "127.0.0.1", 7777, "nfs", "", path)
-        Assert.True(repo.Save(), repo.ErrDescription)
-        Assert.True(IO.Directory.Exists(ClESNfs.NFS_Cmd.LocalPath(path & "\trunk")))
+        Dim repo As DmRepository = NewRepository(st)
+        Assert.True(IO.Directory.Exists(ClESNfs.NFS_Cmd.LocalPath(repo.phyPath & "\trunk")))
 
         Dim docs As New DmFolder(st)
         docs.Init(0, "Docs", repo.folderId)
