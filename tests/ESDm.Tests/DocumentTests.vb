@@ -59,4 +59,35 @@ Public Class DocumentTests
         Assert.True(moved.Delete(), moved.ErrDescription)
         Assert.False(New DmDoc(st).GetOne(doc.docId))
     End Sub
+
+    <Fact>
+    Public Sub DocumentsAreFoundByNameAPageAtATime()
+        Dim u As ESUser = repos.User()
+        Dim st As CESTypeConnState = db.As(u)
+        Dim repo As DmRepository = repos.NewRepository(st)
+        Dim work As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("ESDm.Tests.find"))
+        IO.Directory.CreateDirectory(work)
+        For Each name As String In {"Plan A", "Plan B", "Plan C", "Report"}
+            Dim local As String = IO.Path.Combine(work, name & ".txt")
+            IO.File.WriteAllText(local, name)
+            Dim doc As New DmDoc(st)
+            doc.Init(0, 0, repo.repositoryId, repo.folderId, name, name & ".txt")
+            Assert.True(doc.Add(local.Replace("/", "\")), doc.ErrDescription)
+        Next
+
+        Dim docs As New DmDocs(st)
+        docs.findCond = New FindCond With {.UserId = u.Id, .DMId = repo.repositoryId, .Folder = "", .DocName = "Plan",
+            .FileName = "", .CheckInName = "", .CheckInMes = ""}
+        Dim rowCount As Integer
+        Assert.True(docs.FindAll(2, 1, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
+        Assert.Equal(3, rowCount)
+        Assert.Equal({"Plan A", "Plan B"}, docs.List.Select(Function(d) d.docName).ToArray())
+        Assert.True(docs.FindAll(2, 2, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
+        Assert.Equal({"Plan C"}, docs.List.Select(Function(d) d.docName).ToArray())
+
+        ' Someone without rights on the repository finds nothing.
+        docs.findCond.UserId = repos.User().Id
+        Assert.True(docs.FindAll(2, 1, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
+        Assert.Equal(0, docs.Count)
+    End Sub
 End Class

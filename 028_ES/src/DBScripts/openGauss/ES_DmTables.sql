@@ -180,7 +180,7 @@ join ES_V_DMMANAGE m on m.REPOSITORY_ID = f.REPOSITORY_ID
 -- What each user may do in each folder: read (R), write (W) and manage (M, the repository's managers), from the
 -- rights given to the user or to one of the user's roles.
 create or replace view ES_V_DMFOLDER_WITHAUTH as
-select f.FOLDER_ID, f.PATH_ID, x.USER_ID, max(x.R) as R, max(x.W) as W, max(x.M) as M
+select f.FOLDER_ID, f.PATH_ID, f.REPOSITORY_ID, x.USER_ID, max(x.R) as R, max(x.W) as W, max(x.M) as M
 from ES_V_DMFOLDER f
 join (
     select a.FOLDER_ID, a.USER_ID, a.R, a.W, 0 as M from ES_V_DMAUTH_ALL a where a.USER_OR_ROLE = 1
@@ -189,7 +189,7 @@ join (
     union all
     select f2.FOLDER_ID, m.USER_ID, 1, 1, 1 from ES_V_DMFOLDER f2 join ES_DMMANAGE m on m.REPOSITORY_ID = f2.REPOSITORY_ID
 ) x on x.FOLDER_ID = f.FOLDER_ID
-group by f.FOLDER_ID, f.PATH_ID, x.USER_ID
+group by f.FOLDER_ID, f.PATH_ID, f.REPOSITORY_ID, x.USER_ID
 ;
 create or replace view ES_V_DMDOC as
 select d.*, f.PATH_ID, f.PATH_NAME, f.FOLDER_NAME, f.REPOSITORY_NAME, r.PHYPATH as REPOSITORY_PHYPATH, r.SERVER, r.PORT,
