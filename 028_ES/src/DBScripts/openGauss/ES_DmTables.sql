@@ -110,10 +110,43 @@ create table if not exists ES_DMDOC_HISTORY (
     primary key (FILE_ID)
 )
 ;
+create table if not exists ES_DMBASELINE (
+    BASELINE_ID int,
+    REPOSITORY_ID int,
+    BASELINE_NAME varchar(200),
+    CREATE_TIME timestamp,
+    DESCRIPTION varchar(1000),
+    primary key (BASELINE_ID)
+)
+;
+create table if not exists ES_DMBASELINE_FOLDER (
+    BASELINE_ID int,
+    FOLDER_ID int,
+    FOLDER_NAME varchar(200),
+    PARENT_FOLDER_ID int,
+    PATH_ID varchar(1000),
+    PATH_NAME varchar(2000),
+    FOLDER_LEVEL int
+)
+;
 create table if not exists ES_DMBASELINE_DOCS (
     BASELINE_ID int,
     DOC_ID int,
     REVISION int
+)
+;
+create table if not exists ES_DMBASELINE_DOC_LINK (
+    BASELINE_ID int,
+    DOC_ID int,
+    LINKTO_DOC_ID int,
+    LINKTO_REVISION int
+)
+;
+create table if not exists ES_DMBASELINE_DOC_DEPEND (
+    BASELINE_ID int,
+    DOC_ID int,
+    DEPENDON_DOC_ID int,
+    DEPENDON_REVISION int
 )
 ;
 create table if not exists ES_DMLOG (
@@ -216,4 +249,21 @@ begin
     from t where f.FOLDER_ID = t.FOLDER_ID;
 end
 $$ language plpgsql
+;
+-- Every revision of every document: the current one (ES_V_DMDOC) and those kept in the history, with the file server
+-- that holds each.
+create or replace view ES_V_DMDOC_ALL as
+select d.DOC_ID, d.REVISION, d.REPOSITORY_ID, d.FOLDER_ID, d.DOC_NAME, d.FILENAME_USER, d.PHYURL, d.VERSION, d.CAXDOCTYPE,
+    d.OPERATOR_ID, d.OPERATOR_NAME, d.OPERATE_TIME, d.SIZE_G, d.SIZE_M, d.SIZE_B, d.CRC, d.STATE, d.EXT, d.CHECKOUT_BY_ID,
+    d.CHECKOUT_BY_NAME, d.CHECKOUT_TIME, d.CREATOR_ID, d.CREATOR_NAME, d.CREATE_TIME, d.PATH_ID, d.PATH_NAME, d.FOLDER_NAME,
+    d.REPOSITORY_NAME, d.FILE_ID, d.CHECKOUT_COMPUTER_NAME, d.CHECKOUT_COMPUTER_IP, d.CHECKOUT_KK, d.REPOSITORY_PHYPATH,
+    d.SERVER, d.PORT, d.WinUser, d.WinUserPWd
+from ES_V_DMDOC d
+union all
+select h.DOC_ID, h.REVISION, h.REPOSITORY_ID, h.FOLDER_ID, h.DOC_NAME, h.FILENAME_USER, h.PHYURL, h.VERSION, h.CAXDOCTYPE,
+    h.COMMITBY_ID, h.COMMITBY_NAME, h.COMMIT_TIME, h.SIZE_G, h.SIZE_M, h.SIZE_B, h.CRC, 0, d.EXT, 0, '', null, d.CREATOR_ID,
+    d.CREATOR_NAME, d.CREATE_TIME, d.PATH_ID, h.PATH_NAME, d.FOLDER_NAME, h.REPOSITORY_NAME, h.FILE_ID, '', '', '',
+    h.REPOSITORY_PHYPATH, h.SERVER, h.PORT, d.WinUser, d.WinUserPWd
+from ES_DMDOC_HISTORY h
+left join ES_V_DMDOC d on d.DOC_ID = h.DOC_ID
 ;
