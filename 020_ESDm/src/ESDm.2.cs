@@ -17,7 +17,7 @@ public class ESDm: ESDmBase
 	/// </summary>
 	public int RepositoryId;
 	/// <summary>
-	/// Holds the value from the last AcceptChanges, so changes to the ID can be detected.
+	/// Holds the value from the last InitializeState, so changes to the ID can be detected.
 	/// </summary>
 	public int RepositoryId_0;
 /** 根目录id，可以通过案卷建立根目录id关系  */
@@ -115,7 +115,7 @@ public class ESDm: ESDmBase
 	/// <summary>
 	/// Takes a snapshot of the ID and name as stored and marks the object as saved.
 	/// </summary>
-	internal override void AcceptChanges()
+	internal override void InitializeState()
 	{
 
 	    RepositoryId_0 = RepositoryId;

@@ -1,5 +1,4 @@
 using CLDBCommon;
-using ESClient;
 using ESCore3;
 using System;
 using System.IO;

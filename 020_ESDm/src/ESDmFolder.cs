@@ -32,7 +32,7 @@ public class ESDmFolder : ESDmBase
     {
         get { return FolderId; }
     }
-    internal override void __n4f80b6bf3496c2126942458e() { ExistsInDB = true; }
+    internal override void InitializeState() { ExistsInDB = true; }
 }
 
 public class ESDmFolders : BOList<ESDmFolder>

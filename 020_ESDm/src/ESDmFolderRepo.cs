@@ -2,7 +2,6 @@ using System;
 
 using CLDBCommon;
 using ESCore;
-using CLCOMMON;
 
 /// <summary>
 /// Repository for the folder tree: keeps ES_DMFOLDER rows and their path columns, and shares its
@@ -27,7 +26,7 @@ public class ESDmFolderRepo: BOSet
 		// The permission and log repositories are wired up only after the base connection exists,
 		// because the permission repository borrows this object's connection.
 		base.Connect( st, "", "" );
-		m_auth.ShareConnection( this );
+		m_auth.JoinTransWith( this );
 		m_log.Connect( st );
 
 	} // END of Connect()
@@ -38,7 +37,7 @@ public class ESDmFolderRepo: BOSet
 		// Joining the caller's transaction first means the permission repository shares that
 		// transaction when it takes this connection.
 		base.JoinTrans( dba );
-		this.m_auth.ShareConnection( this );
+		this.m_auth.JoinTransWith( this );
 		this.m_log.Connect(st);
 
 	} // END of JoinTrans
@@ -48,7 +47,7 @@ public class ESDmFolderRepo: BOSet
 	/// ESDmFolderRepo的构造函数。
 	/// 	创建一个ESDmFolderRepo对象。
 	/// </summary>
-	private ESDmFolderAuthRepo m_auth = new ESDmFolderAuthRepo();
+	private ESDmAuthRepo m_auth = new ESDmAuthRepo();
 	private ESDmLogRepo m_log = new ESDmLogRepo();
 	public ESDmFolderRepo() : base()
 	{ // BEGIN of Constructor ESDmFolderRepo
@@ -181,7 +180,7 @@ public class ESDmFolderRepo: BOSet
 			return null;
 		}
 		ESDmFolder c = this.GetBOObj_(0);
-		c.AcceptChanges();
+		c.InitializeState();
 		return c;
 
 	} // END of GetOne()
@@ -213,7 +212,7 @@ public class ESDmFolderRepo: BOSet
 			return null;
 		}
 		ESDmFolder c = this.GetBOObj_(0);
-		c.AcceptChanges();
+		c.InitializeState();
 		return c;
 
 	} // END of GetOne()
@@ -278,7 +277,7 @@ public class ESDmFolderRepo: BOSet
 			}
 
 			// 得到基础的权限数据
-			ESDmAuths oAuths = m_auth.GetAuths( folderId);
+			ESDmAuths oAuths = m_auth.GetRole( folderId);
 			if (oAuths == null)
 			{
 				this.SetErr(m_auth.ErrInfo);
@@ -288,7 +287,7 @@ public class ESDmFolderRepo: BOSet
 			// means it does not.
 			oAuths.isInheritance = f.Inherit_Super == 1;
 			// 补充自身权限数据
-			if ( !m_auth.FillAuths( folderId, false, ref oAuths ) )
+			if ( !m_auth.GetRole( folderId, false, ref oAuths ) )
 			{
 				this.SetErr(m_auth.ErrInfo);
 				return null;
@@ -298,7 +297,7 @@ public class ESDmFolderRepo: BOSet
 			{
 				// Parent permissions are merged in only after the folder's own entries have been
 				// filled.
-				if (!m_auth.FillAuths(folderId, true, ref oAuths))
+				if (!m_auth.GetRole(folderId, true, ref oAuths))
 				{
 					this.SetErr(m_auth.ErrInfo);
 					return null;
@@ -329,7 +328,7 @@ public class ESDmFolderRepo: BOSet
 			this.ClearValuesAndFilter();
 			
 			// userId is not passed on, so the rights returned depend on folderId alone.
-			if (!m_auth.GetUseAuth(ref useAuth, folderId))
+			if (!m_auth.GetFolderAuth(ref useAuth, folderId))
 			{
 				this.SetErr(m_auth.ErrInfo);
 				return false;
@@ -473,7 +472,7 @@ public class ESDmFolderRepo: BOSet
 				return false;
 			}
 			// The object is marked clean only after the commit succeeds.
-			x.AcceptChanges();
+			x.InitializeState();
 
 			return true;
 		}
@@ -610,7 +609,7 @@ public class ESDmFolderRepo: BOSet
 				return false;
 			}
 
-			if (!this.m_auth.SaveAuths(folderId, auths))
+			if (!this.m_auth.Save(folderId, auths))
 			{
 				this.SetErr(this.m_auth.ErrInfo);
 				return false;
@@ -836,7 +835,7 @@ public class ESDmFolderRepo: BOSet
 	{ // BEGIN of CheckIsDeleteableFolder_
 		// 检查是否有权限删除
 		ESDmFolderUseAuth auth = new ESDmFolderUseAuth();
-		if (!m_auth.GetUseAuth(ref auth, folderId))
+		if (!m_auth.GetFolderAuth(ref auth, folderId))
 		{
 			this.SetErr(m_auth.ErrInfo);
 			return false;

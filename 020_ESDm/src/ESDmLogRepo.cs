@@ -183,7 +183,7 @@ public class ESDmLogRepo : BOSet
 
             // Runs only after a commit this method owns, so the in-memory flag follows the
             // database.
-            x.__n4f80b6bf3496c2126942458e();
+            x.InitializeState();
             return true;
         }
         catch (Exception ex)

@@ -13,7 +13,7 @@ public class ESDmRepository : BOSet
 {
 	private NfsWrapper m_oNfs = new NfsWrapper();
 	private ESDmFolderRepo m_oFolderRepo = new ESDmFolderRepo();
-	private DmAuthorityRepo m_oAuthorityRepo = new DmAuthorityRepo();
+	private ESDmAuthRepo m_oAuthorityRepo = new ESDmAuthRepo();
 	private ESDmLogRepo m_oDmLogRepo = new ESDmLogRepo();
 
 	public int dataPort()
@@ -31,7 +31,7 @@ public class ESDmRepository : BOSet
 		base.Connect(st);
 		m_oNfs.Connect(st);
 		m_oFolderRepo.Connect(this);
-		m_oAuthorityRepo.Connect(this);
+		m_oAuthorityRepo.JoinTransWith(this);
 		m_oDmLogRepo.Connect(st);
 	}
 
@@ -156,7 +156,7 @@ public class ESDmRepository : BOSet
 			return null;
 		}
 		ESDm o = getFromRdoCurRow_();
-		o.__n4f80b6bf3496c2126942458e();
+		o.InitializeState();
 		if (getFilesInfo)
 		{
 			long totalSize = 0;
@@ -251,7 +251,7 @@ public class ESDmRepository : BOSet
 			}
 
 			save_afterOk_log_(x, isNew);
-			x.__n4f80b6bf3496c2126942458e();
+			x.InitializeState();
 			return true;
 		}
 		catch (Exception ex)
@@ -302,7 +302,7 @@ public class ESDmRepository : BOSet
 			return false;
 		}
 		// Makes the creating user the first manager of the new repository.
-		if (!m_oAuthorityRepo.SaveManager(x.RepositoryId, st.loginInfo.userId.ToString()))
+		if (!m_oAuthorityRepo.IDMZ_EditManage(x.RepositoryId, st.loginInfo.userId.ToString()))
 		{
 			SetErr(m_oAuthorityRepo.ErrInfo);
 			return false;
@@ -821,7 +821,7 @@ public class ESDmRepository : BOSet
 		{
 			ClearErr();
 			ClearValuesAndFilter();
-			if (!m_oAuthorityRepo.GetManager(repositoryId, ref userIds, ref userNames))
+			if (!m_oAuthorityRepo.IDMZ_GetManage(repositoryId, ref userIds, ref userNames))
 			{
 				SetErr(m_oAuthorityRepo.ErrInfo);
 				return false;
@@ -843,7 +843,7 @@ public class ESDmRepository : BOSet
 			ClearErr();
 			ClearValuesAndFilter();
 			BeginTrans(ref isAutoBeginTrans);
-			if (!m_oAuthorityRepo.SaveManager(repositoryId, userIds))
+			if (!m_oAuthorityRepo.IDMZ_EditManage(repositoryId, userIds))
 			{
 				SetErr(m_oAuthorityRepo.ErrInfo);
 				return false;

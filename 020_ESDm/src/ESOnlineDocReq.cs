@@ -1,4 +1,3 @@
-using ES.DocManagement;
 using ESBasic;
 using System;
 

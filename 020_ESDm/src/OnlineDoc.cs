@@ -2,10 +2,8 @@ using System;
 using System.Collections.Generic;
 
 using ESBasic;
-using ESBasic.Helpers;
 using ESBasic.ObjectManagement;
 using CLDBCommon;
-using ES.DocManagement;
 
 
 
@@ -23,7 +21,7 @@ public class ESDmOnline : ESDmBase
     public bool Enable;
 
 
-    internal override void __n38c8f3effe1042ceaf106154()
+    internal override void InitializeState()
     {
         this.ExistsInDB = true;
     }
@@ -150,7 +148,7 @@ public class ESDmOnlineRepo : BOSet
         }
 
         var ret = this.GetLog_();
-        ret.__n38c8f3effe1042ceaf106154();
+        ret.InitializeState();
         
         return ret;
     }

@@ -5,7 +5,6 @@ using System.Resources;
 using System.Reflection;
 using System.Threading;
 
-using ES.Core3;
 
 /// <summary>
 /// Localized message lookup backed by the assembly's ".Resources.res" resources, with a per-culture

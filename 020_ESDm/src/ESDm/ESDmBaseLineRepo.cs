@@ -4,14 +4,8 @@ using System.Data;
 using System.Data.OleDb;
 
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.ObjectManagement.Transaction;
-using ESBasic.Security;
-using ESBasic.ObjectManagement.Transaction.DB;
 using CLDBCommon;
 
-namespace ESDm
-{
     /// <summary>
     /// 数据仓库基线存取。
     /// </summary>
@@ -189,7 +183,7 @@ namespace ESDm
                 return null;
             }
             ESDmBaseLine baseLine = CreateFromRecord();
-            baseLine.AfterLoaded();
+            baseLine.InitializeState();
 
             return baseLine;
         }
@@ -458,4 +452,3 @@ namespace ESDm
         }
 
     }
-}

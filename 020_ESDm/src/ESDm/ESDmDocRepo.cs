@@ -6,11 +6,7 @@ using CLDBCommon;
 using ESCore3;
 using ClESNfs;
 using System.IO;
-using ESDm.proReadCax;
-using ESDm.RemoteCall;
 
-namespace ESDm
-{
     /// <summary>
     /// Repo for ESDmDoc
     /// </summary>
@@ -313,7 +309,7 @@ namespace ESDm
         /// <param name="docMatch"></param>
         public bool Add(ESDmDoc x, string localPath, bool keepCheckedOut = false
           , string checkOutPath = "", string dependOnDocs = "", string rcId = ""
-          , string rtId = "", CesEnum_DocMatch docMatch = CesEnum_DocMatch.DocCode)
+          , string rtId = "", CesEnum_DocMatch docMatch = CesEnum_DocMatch.EveryDocHasOneRc)
         {
             bool alreadyTrans = false;
             try
@@ -533,7 +529,7 @@ namespace ESDm
         /// <param name="x"></param>
         /// <param name="localPath"></param>
         public bool CheckIn(ESDmDoc x, string localPath, bool keepCheckedOut, string desc = "", string rcId = ""
-          , string rtId = "", CesEnum_DocMatch docMatch = CesEnum_DocMatch.DocCode)
+          , string rtId = "", CesEnum_DocMatch docMatch = CesEnum_DocMatch.EveryDocHasOneRc)
         {
             bool alreadyTrans = false;
             try
@@ -833,7 +829,7 @@ namespace ESDm
                 BOTable rcTable = SubTable("ES_DMDOC_RC");
                 // In DocCode mode, any earlier CAXFORM 1 row for this document and RT is removed
                 // first, so there is one such row per document and RT.
-                if (docMatch == CesEnum_DocMatch.DocCode)
+                if (docMatch == CesEnum_DocMatch.EveryDocHasOneRc)
                 {
                     rcTable.ClearValuesAndFilter();
                     rcTable.SetFilter("CAXFORM", 1);//文档代号
@@ -854,7 +850,7 @@ namespace ESDm
                 // REVISION is 0 when matching by document code only. With code plus version it is
                 // Revision + 1.
                 int rv = 0;//文档代号：没有版本
-                if (docMatch == CesEnum_DocMatch.DocCodeAndVersion)//文档代号 + 版本
+                if (docMatch == CesEnum_DocMatch.EveryRevisionHasOneRc)//文档代号 + 版本
                 {
                     rv = Revision + 1;
                 }
@@ -2872,4 +2868,3 @@ namespace ESDm
             }
         }
     }
-}

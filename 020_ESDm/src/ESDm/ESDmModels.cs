@@ -5,11 +5,8 @@ using System.Xml;
 using System.Collections.Generic;
 
 using ESBasic;
-using ESBasic.ObjectManagement.Transaction;
 using CLDBCommon;
 
-namespace ESDm
-{
     /// <summary>
     /// 客户端设置。
     /// </summary>
@@ -28,7 +25,7 @@ namespace ESDm
         private string workDir;
         public bool hadSetLocPath;
 
-        internal override void AfterLoaded()
+        internal override void InitializeState()
         {
             base.ExistsInDB = true;
         }
@@ -276,7 +273,7 @@ namespace ESDm
             }
         }
 
-        internal override void AfterLoaded()
+        internal override void InitializeState()
         {
             base.ExistsInDB = true;
         }
@@ -575,7 +572,7 @@ namespace ESDm
 
         public ESDmLogDetails DetailList = new ESDmLogDetails();
 
-        internal override void AfterLoaded()
+        internal override void InitializeState()
         {
             base.ExistsInDB = true;
         }
@@ -680,7 +677,7 @@ namespace ESDm
         /// </summary>
         public int DocRevision;
 
-        internal override void AfterLoaded()
+        internal override void InitializeState()
         {
             base.ExistsInDB = true;
         }
@@ -709,4 +706,3 @@ namespace ESDm
         }
     }
     #endregion
-}

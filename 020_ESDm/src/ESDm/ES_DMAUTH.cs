@@ -1,13 +1,7 @@
 using System;
 using System.Collections.Generic;
 using CLDBCommon;
-using Caltania.ITSM.SqlDAL;
-using Caltania.ITSM.Base;
-using Caltania.ITSM.SqlBOM;
-using ESBp.DataRepo;
 
-namespace ESDm
-{
     /// <summary>
     /// 不同角色组合,如R,RU,RWDU,RWDUM
     /// </summary>
@@ -61,7 +55,7 @@ namespace ESDm
         public string UserName; //获取用户描述字段
         public string DeptNames; //获取部门描述字段
 
-        internal override void __n4f80b6bf3496c2126942458e()
+        internal override void InitializeState()
         {
             this.ExistsInDB = true;
         }
@@ -631,4 +625,3 @@ namespace ESDm
 
         #endregion
     }
-}

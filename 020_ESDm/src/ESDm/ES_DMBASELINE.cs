@@ -1,11 +1,6 @@
 using System;
 
-using Caltania.ITSM.SqlDAL;
-using Caltania.ITSM.Base;
-using Caltania.ITSM.SqlBOM;
 
-namespace ESDm
-{
     //机构或资料夹
     public class ESDmBaseLineFolder : ESDmBase
     {
@@ -17,7 +12,7 @@ namespace ESDm
         public string PathName;
         public int FolderLevel;
 
-        internal override void __n4f80b6bf3496c2126942458e()
+        internal override void InitializeState()
         {
             this.ExistsInDB = true;
         }
@@ -35,7 +30,7 @@ namespace ESDm
         public int DocId;
         public int Revision;
 
-        internal override void __n4f80b6bf3496c2126942458e()
+        internal override void InitializeState()
         {
             this.ExistsInDB = true;
         }
@@ -56,7 +51,7 @@ namespace ESDm
         public DateTime CreateTime;
         public string Description;
 
-        internal override void __n4f80b6bf3496c2126942458e()
+        internal override void InitializeState()
         {
             this.ExistsInDB = true;
             // BaseLineId_0 keeps the id as loaded so a later change to BaseLineId can still find
@@ -69,4 +64,3 @@ namespace ESDm
     public class ESDmBaseLines : BOList<ESDmBaseLine>
     {
     }
-}
