@@ -249,7 +249,8 @@ namespace CLDBCommon
     /// <summary>
     /// Value types of fields and parameters (String 1 and Int 2 as callers cast them); every
     /// spelling that callers use is an alias of one of the first members. Callers name their
-    /// time stamps Time (UpdTime, CreTime), and keep Long apart from Number in their switches.
+    /// time stamps Time (UpdTime, CreTime), and keep Long apart from Number in their switches. BOTable
+    /// reads fields as ftText, ftInt, ftDouble, ftDate and ftBlob: String, Int, Double, DateTime and Blob.
     /// </summary>
     public enum ESDataTypes
     {
@@ -312,7 +313,7 @@ namespace CLDBCommon
         esdtDate = Date,
         ESTypeDate = Date,
         esTypeDate = Date,
-        ftDate = Date,
+        ftDate = DateTime,
         cdt_DateTime = DateTime,
         CES_DATETIME = DateTime,
         ct_datetime = DateTime,
@@ -631,7 +632,7 @@ namespace CLDBCommon
         ESText = Text,
         esText = Text,
         eText = Text,
-        ftText = Text,
+        ftText = String,
         MultText = Text,
         text = Text,
     }

@@ -240,7 +240,7 @@ namespace CLDBCommon
                 {
                     string name = rs.get_fieldName(i);
                     if (name == "_rowNum" || name.StartsWith("ord_")) continue;
-                    ps.Set(++col, name, rs.get_fields(i), rs.get_fieldType(i));
+                    ps.Set(++col, "\"" + name + "\"", rs.get_fields(i), rs.get_fieldType(i)); // quoted: a column may be named like a keyword (NotNull)
                 }
             }
             rs.MoveFirst();

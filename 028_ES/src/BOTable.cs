@@ -442,6 +442,12 @@ public class BOTable:BaseDBOperator
         {
             return;
         }
+        // The callers' other type names fall to the five kinds read here: Date is ftDate, Text is ftText,
+        // and Long, BIGINT and Boolean are ftInt.
+        if (dataType == CLDBCommon.ESDataTypes.Date) dataType = CLDBCommon.ESDataTypes.ftDate;
+        else if (dataType == CLDBCommon.ESDataTypes.Text) dataType = CLDBCommon.ESDataTypes.ftText;
+        else if (dataType == CLDBCommon.ESDataTypes.Long || dataType == CLDBCommon.ESDataTypes.BIGINT
+            || dataType == CLDBCommon.ESDataTypes.Boolean) dataType = CLDBCommon.ESDataTypes.ftInt;
         bool useDft = dftWhenNull;
         if (dftWhenNull)
         {
@@ -898,7 +904,7 @@ public class BOTable:BaseDBOperator
         BOFld fld = _ValidField(fNameLower);
 
         // 必须是时间类型的字段
-        if (fld.DataType != ESDataTypes.ftDate && fld.DataType != ESDataTypes.ftDateTime)
+        if (fld.DataType != ESDataTypes.ftDate)
         {
             throw new ESUserInputException((int)ErrNo.is_not_date, TableNameDisp + "." + fld.FldNameDisp);
         }

@@ -261,7 +261,7 @@ public class LocalDB : BaseDBOperator
         if (!Exists(t))
         {
             StringBuilder cs = new StringBuilder("kk varchar(50)");
-            for (int i = 0; i < rs.fieldCount; i++) cs.Append(", ").Append(rs.get_fieldName(i)).Append(' ').Append(SqliteType(rs.get_fieldType(i)));
+            for (int i = 0; i < rs.fieldCount; i++) cs.Append(", \"").Append(rs.get_fieldName(i)).Append("\" ").Append(SqliteType(rs.get_fieldType(i)));
             sql = "create table " + t + " (" + cs + ")";
         }
         else

@@ -1,13 +1,15 @@
 using CLDBCommon;
 using CommonLib;
 using ES_Pub_Functions;
+using Lorsario.Zenvaro.Core;
 using Xunit;
 
 namespace ES_Tests
 {
     /// <summary>
     /// The workflow of a template as cWorkflowRepo reads it when a case starts its process: only an enabled
-    /// workflow starts one, and the process starts at the task marked as start task.
+    /// workflow starts one, and the process starts at the task marked as start task; the process started
+    /// (cProcInstRepo.Start, as cESM.StartCase runs it) puts its first work item on the starter's list.
     /// </summary>
     [Collection("ES database")]
     public class WorkflowTests
@@ -82,6 +84,49 @@ namespace ES_Tests
             dba.CommitTrans();
             Assert.Null(repo.GetWfTask(other, 0));
             Assert.False(string.IsNullOrEmpty(repo.ErrDescription));
+        }
+
+        [Fact]
+        public void StartedProcessPutsItsFirstWorkItemOnTheStartersOpenList()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            ESUser other = db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = db.NewTemplate(db.As(u), ref table);
+            IDBAccessor dba = db.Dba();
+            AddTask(dba, t.RtId, AddWorkflow(dba, t.RtId, true), CESEnum_wfTaskType.startTask, "Fill in");
+            dba.CommitTrans();
+
+            // The template copied into the session's local database, where the process reads its workflow.
+            string key = db.Unique("local");
+            LocalDB local = new LocalDB();
+            local.dgt(db.As(u), key);
+            bool loaded = false;
+            Assert.True(local.dhg(t.RtId, ref loaded), local.ErrDescription);
+
+            cProcInstRepo procs = new cProcInstRepo();
+            procs.Connect(db.As(u), "", key);
+            CESType_RcOperator starter = new CESType_RcOperator();
+            starter.RcId = DBHelper.GetSysId_s(db.Dba(), CESEnum_SysId.SysIdRcId, 1);
+            starter.opUser = new CESType_Operator { UserId = u.Id, UserLogin = u.Login, UserName = u.Name };
+            cRcOperators starters = new cRcOperators();
+            starters.Add(starter);
+            string wiId = "", piId = "", wftName = "";
+            int wftId = 0;
+            Assert.True(procs.Start(t.RtId, starter.RcId, ref wiId, ref piId, ref wftId, ref wftName, starters), procs.ErrDescription);
+            Assert.Equal("Fill in", wftName);
+
+            // The first work item is open, checked out by its starter (State 1).
+            cWorkItemRepo items = new cWorkItemRepo();
+            items.Connect(db.As(u), "", "");
+            int rowCount = 0;
+            string sortName = "";
+            IESRecordset open = items.GetList(u.Id, CESEnum_wiState.wiState_Open, ref rowCount, ref sortName);
+            Assert.NotNull(open);
+            Assert.Equal(1, open.rowCount);
+            Assert.Equal(wiId, open.get_fieldsText("_wiId", ""));
+            Assert.Equal(starter.RcId, open.get_fieldsText("_rcId", ""));
+            Assert.Equal(0, items.GetList(other.Id, CESEnum_wiState.wiState_Open, ref rowCount, ref sortName).rowCount);
         }
     }
 }

@@ -1921,7 +1921,7 @@ namespace ES_Pub_Functions
                     sql = "select * from user_indexes,sysobjects where sysobjects.TYPE$='SCH' and sysobjects.ID = CURRENT_SCHID and sysobjects.name = user_indexes.TABLE_OWNER and user_indexes.table_name=? and index_name=?";
                 }
                 else if (DBMSTypes.dtmsOpenGauss == dba.DBMSType
-                           || DBMSTypes.dtmsKingBase == dba.DBMSType)
+                           || DBMSTypes.dtmsKingBase == dba.DBMSType || DBMSTypes.PostgreSQL == dba.DBMSType)
                 {
                     sql = "SELECT * from pg_indexes WHERE tablename=? AND indexname=?";
                     isPg = true;
@@ -2245,7 +2245,7 @@ namespace ES_Pub_Functions
                     sql = "select * from sysobjects where name=? and subtype$ = 'UTAB' and SCHID=CURRENT_SCHID";
                 }
                 else if (dba.DBMSType == DBMSTypes.dtmsKingBase //人大金仓
-                         || DBMSTypes.dtmsOpenGauss == dba.DBMSType)
+                         || DBMSTypes.dtmsOpenGauss == dba.DBMSType || DBMSTypes.PostgreSQL == dba.DBMSType)
                 {
                     sql = "SELECT * FROM information_schema.TABLES WHERE table_schema=CURRENT_SCHEMA AND table_name=?";
                 }
@@ -2576,6 +2576,7 @@ namespace ES_Pub_Functions
                 case DBMSTypes.dtmsDM:
                 case DBMSTypes.dtmsKingBase:
                 case DBMSTypes.dtmsOpenGauss:
+                case DBMSTypes.PostgreSQL:
                     retStr = _innterTypeOfDM(dataType, dbms, len, dec, isIdentity);
                     break;
                 case DBMSTypes.dtmsSQLite:

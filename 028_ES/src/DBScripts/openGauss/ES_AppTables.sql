@@ -613,11 +613,6 @@ create table if not exists ES_DataTable (
     IfReadOnly int,
     IfCanMap int,
     BuiltIn int,
-    kk varchar,
-    rn int,
-    mark int,
-    rn0 int,
-    cn int,
     RefNameBak varchar(2500),
     primary key (DtId)
 )

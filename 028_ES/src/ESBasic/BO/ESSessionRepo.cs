@@ -265,9 +265,9 @@ namespace ESBasic.BO{
 
             
             var repoUser = new ESUserRepo();
-            repoUser.Connect(this.st);
+            repoUser.Connect(this.st, dbAppDb);
 
-            var u = repoUser.GetOne(this.st.loginInfo.userId);
+            var u = repoUser.GetOne(session.UserId);
             if (u == null)
             {
                 base.m_err.SetError(repoUser.ErrInfo);

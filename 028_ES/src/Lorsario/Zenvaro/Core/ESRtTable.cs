@@ -703,7 +703,7 @@ namespace Lorsario.Zenvaro.Core
                     tmpBO.AddField("F" + _fld.Id.ToString(), DBHelper.BaseType2DataType(_fld.BaseType, _fld.L, _fld.D), "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, isText);
                 }
             }
-            tmpBO.AddField("kk", ESDataTypes.esInteger);
+            tmpBO.AddField("kk", ESDataTypes.esString);
             tmpBO.AddField("rn", ESDataTypes.esVarchar);
             tmpBO.AddField("mark", ESDataTypes.esVarchar);
             // The data part (mark 0) carries cn; the row and column parts carry rn0 instead.
@@ -727,7 +727,7 @@ namespace Lorsario.Zenvaro.Core
                 isText = _fld.BaseType != CESEnum_BaseType.esBaseTypeNum && _fld.BaseType != CESEnum_BaseType.esBaseTypeDate;
                 tmpTable.AddField("F" + _fld.Id.ToString(), DBHelper.BaseType2DataType(_fld.BaseType, _fld.L, _fld.D), "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, isText);
             }
-            tmpTable.AddField("kk", ESDataTypes.esInteger);
+            tmpTable.AddField("kk", ESDataTypes.esString);
             tmpTable.AddField("rn", ESDataTypes.esVarchar);
             tmpTable.AddField("cn", ESDataTypes.esVarchar);
 
@@ -774,7 +774,7 @@ namespace Lorsario.Zenvaro.Core
                     tmpBO.AddField("F" + _fld.Id.ToString(), DBHelper.BaseType2DataType(_fld.BaseType, _fld.L, _fld.D), "", "", _fld.L, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", _fld.D, _fld.InnerType);
                 }
             }
-            tmpBO.AddField("kk", ESDataTypes.esInteger, "", "", 20);
+            tmpBO.AddField("kk", ESDataTypes.esString, "", "", 20);
             tmpBO.AddField("rn", ESDataTypes.esVarchar);
             if (mark == 0)
                 tmpBO.AddField("cn", ESDataTypes.esVarchar);
@@ -793,7 +793,7 @@ namespace Lorsario.Zenvaro.Core
             {
                 tmpTable.AddField("F" + _fld.Id.ToString(), DBHelper.BaseType2DataType(_fld.BaseType, _fld.L, _fld.D), "", "", _fld.L, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", _fld.D, _fld.InnerType);
             }
-            tmpTable.AddField("kk", ESDataTypes.esInteger, "", "", 20);
+            tmpTable.AddField("kk", ESDataTypes.esString, "", "", 20);
             tmpTable.AddField("rn", ESDataTypes.esVarchar);
 
             return tmpTable;
