@@ -54,6 +54,37 @@ namespace ES_Tests
             Assert.Equal("Item", read.Fields[0].Name);
         }
 
+        private static ESRtField Field(string name, CESEnum_BaseType type, int l, int d)
+        {
+            ESRtField f = new ESRtField();
+            f.Name = name;
+            f.BaseType = type;
+            f.L = l;
+            f.D = d;
+            return f;
+        }
+
+        /// <summary>The column types of the data table follow the fields' base types (DBHelper.InnerType).</summary>
+        [Fact]
+        public void NumberAndDateFieldsGetTheirColumnTypes()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            db.NewTemplate(db.As(u), ref table, Field("Qty", CESEnum_BaseType.esBaseTypeNum, 10, 0),
+                Field("Price", CESEnum_BaseType.esBaseTypeNum, 12, 2), Field("Due", CESEnum_BaseType.esBaseTypeDate, 0, 0));
+            cESParams where = new cESParams();
+            where.SetText(0, "table_schema", EsDatabase.AppDb.ToLower());
+            where.SetText(1, "table_name", table.Name.ToLower());
+            IESRecordset cols = db.Dba().SelectTable("information_schema.columns", "column_name, data_type, numeric_scale", where);
+            string types = "";
+            for (; !cols.eof; cols.MoveNext())
+                types += cols.get_fieldsText("column_name", "") + ":" + cols.get_fieldsText("data_type", "") + ":" + cols.get_fieldsText("numeric_scale", "") + " ";
+            Assert.Contains("item:character varying: ", types);
+            Assert.Contains("qty:integer:0 ", types);
+            Assert.Contains("price:numeric:2 ", types);
+            Assert.Contains("due:timestamp without time zone: ", types);
+        }
+
         // Blocked: cESM.CaseNew and CaseOpen keep the template's lock and hidden fields in local tables
         // (InitLockAndHiddenInf, SaveLockAndHiddenInf: yn.dhr) whose names the code hides (empty strings).
         [Fact(Skip = "cESM's local table names are hidden (yn.dhr(\"\", ...)): see the README")]

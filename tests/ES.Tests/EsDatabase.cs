@@ -117,8 +117,8 @@ namespace ES_Tests
             return JsonConvert.SerializeObject(a);
         }
 
-        /// <summary>A template with one created data table of one text field, as the designer makes it.</summary>
-        public cTmp NewTemplate(CESTypeConnState st, ref ESRtTable table)
+        /// <summary>A template with one created data table of one text field and the fields more, as the designer makes it.</summary>
+        public cTmp NewTemplate(CESTypeConnState st, ref ESRtTable table, params ESRtField[] more)
         {
             cTmpRepo tr = new cTmpRepo();
             tr.Connect(st, "", "");
@@ -138,6 +138,11 @@ namespace ES_Tests
             f.L = 50;
             f.RtId = t.RtId;
             table.Fields.Add(f);
+            foreach (ESRtField m in more)
+            {
+                m.RtId = t.RtId;
+                table.Fields.Add(m);
+            }
             Assert.True(rr.Add(ref table, true), rr.ErrDescription);
             return t;
         }

@@ -84,8 +84,9 @@ namespace ES_Tests
             string sesId = sessions.BeginOne(s);
             Assert.False(string.IsNullOrEmpty(sesId), sessions.ErrDescription);
 
+            // Verified as the web API does (McpController.LoginBySes): on the application's connection, no user logged in.
             sessions = new ESSessionRepo();
-            sessions.Connect(db.As(u));
+            sessions.Connect(db.App);
             CESType_Session read = sessions.GetOne(sesId);
             Assert.Equal(u.Id, read.UserId);
             Assert.Equal(EsDatabase.AppId, read.AppId);
