@@ -2914,7 +2914,6 @@ public class BOTable:BaseDBOperator
                     v = rs.get_fieldsDouble(fld.ColIndexInRs);
                     break;
                 case CLDBCommon.ESDataTypes.ftDate:
-                case CLDBCommon.ESDataTypes.DateTime:
                     v = rs.get_fieldsDate(fld.ColIndexInRs);
                     break;
                 case CLDBCommon.ESDataTypes.ftBlob:
