@@ -15,7 +15,8 @@ namespace CLDBCommon
     /// and tinyint to PostgreSQL's, a stored-procedure call (Name args, exec Name args, {call Name (args)})
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
-    /// enable_ignore_case_in_dquotes), and drops dbo. and with (nolock). Install gives each
+    /// enable_ignore_case_in_dquotes), and drops dbo., the linked-server mark @., and the hints
+    /// with (nolock) and (rowlock,nolock). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
     /// as SQL Server converts literals.
@@ -95,6 +96,10 @@ namespace CLDBCommon
             @"^\s*(?:(exec|execute|call)\s+)?([A-Za-z_][\w\.]*)(?:\s*\((.*)\)|\s+(.*?))?\s*;?\s*$",
             System.Text.RegularExpressions.RegexOptions.Singleline | System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
+        private static readonly System.Text.RegularExpressions.Regex s_delete = new System.Text.RegularExpressions.Regex(
+            @"\G\s+(?!from\b)([A-Za-z_][\w\.]*)\s+(?:from\s+([A-Za-z_]))?",
+            System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+
         /// <summary>
         /// A statement that only calls a stored procedure, in the form each DBMS branch writes it
         /// (SQL Server's "Name args" and "exec Name args", ODBC's "{call Name (args)}", openGauss's
@@ -140,6 +145,7 @@ namespace CLDBCommon
                     prev = name;
                     continue;
                 }
+                if (At(sql, i, "(rowlock,nolock)")) { i += 16; continue; }
                 if (c == '(') depth++;
                 if (c == ')' || c == ';')
                 {
@@ -167,9 +173,16 @@ namespace CLDBCommon
                     prev = wl;
                     continue;
                 }
+                if (wl == "delete" && prev == "")
+                {
+                    // T-SQL's "delete T where …" and "delete a from T a where …" take FROM first.
+                    System.Text.RegularExpressions.Match d = s_delete.Match(sql, e);
+                    if (d.Success) { sb.Append("delete from "); i = d.Groups[2].Success ? d.Groups[2].Index : d.Groups[1].Index; prev = "from"; continue; }
+                }
                 if (wl == "dbo" && next.StartsWith(".")) { i = e + 1; continue; }
                 if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }
-                if (wl == "with" && At(sql, call, "(nolock)"))
+                if (wl == "@" && next.StartsWith(".")) { i = e + 1; continue; }
+                if (wl == "with" && (At(sql, call, "(nolock)") || At(sql, call, "(rowlock,nolock)")))
                 {
                     i = sql.IndexOf(')', e) + 1;
                     continue;

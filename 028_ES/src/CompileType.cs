@@ -351,6 +351,7 @@ public enum CESEnum_FWSendState : int {
     /// </summary>
     All = -1,
     Wait = 0,
+    Ready = Wait,
     Succ = 1,
     Fail = 2,
 }
@@ -861,6 +862,7 @@ public enum CESEnum_SyncScheState : int {
     Doing = 3,
 }
 public enum CESEnum_Syncop : int {
+    esopUnDefine = -1,
     esopRegist = 0,
     esopChangeServerName = 1,
 }

@@ -1,8 +1,8 @@
 // Stand-in for the Windows service controller (System.ServiceProcess), which can't reach a Windows
-// service here: the members NfsSvrConfig calls to restart the file server's service and the
-// database tools call to see whether a service is installed. Each named service keeps its status
-// for the process; Start and Stop take effect at once. A service that was never started or stopped
-// here is installed when the service database names it, as on Windows: a key of its name under
+// service here: the members NfsSvrConfig and GalteNia's modService call, and the database tools'
+// modService (is a service installed?). Each named service keeps its status for the process; Start
+// and Stop take effect at once. A service that was never started or stopped here is installed when
+// the service database names it, as on Windows: a key of its name under
 // HKLM\SYSTEM\CurrentControlSet\Services (Mono's registry); any other makes Status throw.
 using System;
 using System.Collections.Generic;
@@ -28,6 +28,30 @@ namespace System.ServiceProcess
         public ServiceController(string name)
         {
             serviceName = name;
+        }
+
+        public string ServiceName
+        {
+            get { return serviceName; }
+        }
+
+        /// <summary>The services this process has started or stopped.</summary>
+        public static ServiceController[] GetServices()
+        {
+            lock (statuses)
+            {
+                List<ServiceController> list = new List<ServiceController>();
+                foreach (string name in statuses.Keys) list.Add(new ServiceController(name));
+                return list.ToArray();
+            }
+        }
+
+        public void Dispose()
+        {
+        }
+
+        public void Close()
+        {
         }
 
         public ServiceControllerStatus Status
@@ -61,10 +85,6 @@ namespace System.ServiceProcess
             {
                 statuses[serviceName] = ServiceControllerStatus.Stopped;
             }
-        }
-
-        public void Close()
-        {
         }
 
         public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)
