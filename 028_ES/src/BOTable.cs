@@ -442,6 +442,12 @@ public class BOTable:BaseDBOperator
         {
             return;
         }
+        // The callers' other type names fall to the five kinds read here: Date is ftDate, Text is ftText,
+        // and Long, BIGINT and Boolean are ftInt.
+        if (dataType == CLDBCommon.ESDataTypes.Date) dataType = CLDBCommon.ESDataTypes.ftDate;
+        else if (dataType == CLDBCommon.ESDataTypes.Text) dataType = CLDBCommon.ESDataTypes.ftText;
+        else if (dataType == CLDBCommon.ESDataTypes.Long || dataType == CLDBCommon.ESDataTypes.BIGINT
+            || dataType == CLDBCommon.ESDataTypes.Boolean) dataType = CLDBCommon.ESDataTypes.ftInt;
         bool useDft = dftWhenNull;
         if (dftWhenNull)
         {

@@ -389,6 +389,7 @@ public enum CESEnum_FWSendState : int {
     /// </summary>
     All = -1,
     Wait = 0,
+    Ready = Wait,
     Succ = 1,
     Fail = 2,
 }
@@ -925,6 +926,7 @@ public enum CESEnum_SyncScheState : int {
     Doing = 3,
 }
 public enum CESEnum_Syncop : int {
+    esopUnDefine = -1,
     esopRegist = 0,
     esopChangeServerName = 1,
 }

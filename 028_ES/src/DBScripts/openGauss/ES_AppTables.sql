@@ -613,11 +613,6 @@ create table if not exists ES_DataTable (
     IfReadOnly int,
     IfCanMap int,
     BuiltIn int,
-    kk varchar,
-    rn int,
-    mark int,
-    rn0 int,
-    cn int,
     RefNameBak varchar(2500),
     primary key (DtId)
 )
@@ -1229,6 +1224,8 @@ create table if not exists ES_MbPage (
 ;
 create table if not exists ES_MbQry (
     QryId int,
+    IndexSpec varchar,
+    IndexDesc varchar,
     primary key (QryId)
 )
 ;
@@ -3511,6 +3508,16 @@ create or replace view ES_v_MbFunc as
 select a.*, cast(null as varchar) as LinkName, cast(null as int) as ClassId, cast(null as varchar) as ClassName, cast(null as varchar) as Path, cast(null as varchar) as LinkUserName, cast(null as int) as QryOnly
 from ES_MbFunc a
 ;
+-- ES_v_MbFuncUser: a user's mobile functions, those whose template (LinkType 0) the user may read or fill, by a right
+-- of the user or of one of the user's roles (ES_Acl).
+create or replace view ES_v_MbFuncUser as
+select distinct f.*, coalesce(ur.UserId, a.UserId) as UserId
+from ES_v_MbFunc f
+join ES_Tmp t on t.RtId = f.LinkId
+join ES_Acl a on a.ObjId = t.ObjId and (a.R = 1 or a.C = 1)
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+where f.LinkType = 0
+;
 -- ES_v_MbKpi: the code names no source for IconProp; NULL here.
 create or replace view ES_v_MbKpi as
 select a.*, j1.RtName, cast(null as varchar) as IconProp
@@ -3825,6 +3832,11 @@ insert into ES_Role (RoleId, RoleName, BuiltIn) select 1, 'Administrators', 1 wh
 insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState) select 1, 0, 1, 'Admin', 'Admin', '', 0 where not exists (select 1 from ES_User where UserId = 1)
 ;
 insert into ES_UserRole (UserId, RoleId) select 1, 1 where not exists (select 1 from ES_UserRole where UserId = 1 and RoleId = 1)
+;
+-- Role and user ids go on from these (ES_SysId 3 SysIdRoleId, 4 SysIdUserId).
+insert into ES_SysId (idName, maxId) select 3, 1 where not exists (select 1 from ES_SysId where idName = 3)
+;
+insert into ES_SysId (idName, maxId) select 4, 1 where not exists (select 1 from ES_SysId where idName = 4)
 ;
 -- Work items (cProcInstRepo, cWorkItemRepo): State 0 waiting, 1 open, 2 done; the task (ES_WfTask) gives the
 -- template, name and task flags, the case (ES_RepCase) its lock state and last filler.
