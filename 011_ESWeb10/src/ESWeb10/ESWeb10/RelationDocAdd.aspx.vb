@@ -116,8 +116,8 @@ Partial Public Class dmRelationDocAdd
         '-----------------------
         'doc datagrid
         publicCls.getOrderInfo(ViewState("sortdbGrid1"), msOrdByFld, miOrdBy)
-        Dim oDmDocs As New ESDm.DmDocs(conn:=thisConn.m_stateForEsCore3)
-        Dim fo As New ESDm.DmFolder(conn:=thisConn.m_stateForEsCore3)
+        Dim oDmDocs As New ESDm.DmDocs(thisConn.m_stateForEsCore3)
+        Dim fo As New ESDm.DmFolder(thisConn.m_stateForEsCore3)
 
         If cond IsNot Nothing Then
             oDmDocs.findCond = cond

@@ -69,11 +69,11 @@ Partial Public Class dmLog
         LoadData(index)
     End Sub
 
-    Private Function GetOpName(opType As ESDm.CESENUM_DMLOG_OPTYPE) As String
+    Private Function GetOpName(opType As CESENUM_DMLOG_OPTYPE) As String
         If opType < OpTypeNames.Length Then
             Return OpTypeNames(opType)
         End If
-        Return OpTypeNames(CESENUM_DMLOG_OPTYPE.ql_add)
+        Return OpTypeNames(CESENUM_DMLOG_OPTYPE.kDmLogOpAdd)
     End Function
 
     ''' <summary>
@@ -91,7 +91,7 @@ Partial Public Class dmLog
         Dim folder As DmFolder = Nothing
         Dim rep As DmRepository = Nothing
         If Not String.IsNullOrEmpty(docId) AndAlso Integer.TryParse(docId, objId) Then
-            objType = CESENUM_DMLOG_OBJTYPE.ql_doc
+            objType = CESENUM_DMLOG_OBJTYPE.kObjIsDoc
             doc = New DmDoc(thisConn.m_stateForEsCore3, "")
             If Not doc.GetOne(objId, False) Then
                 errWindow.errDebug(Me, doc.ErrNumber, doc.ErrDescription, True)
@@ -101,9 +101,9 @@ Partial Public Class dmLog
                 lblName.Text = doc.docName
             End If
         ElseIf Not String.IsNullOrEmpty(folderId) AndAlso Integer.TryParse(folderId, objId) Then
-            objType = CESENUM_DMLOG_OBJTYPE.ql_folder
+            objType = CESENUM_DMLOG_OBJTYPE.kObjIsFolder
             folder = New DmFolder(thisConn.m_stateForEsCore3, "")
-            If Not folder.GetOne(objId, CESENUM_DMFOLDER_FILTER.ql_filter_none) Then
+            If Not folder.GetOne(objId, CESENUM_DMFOLDER_FILTER.kFilterFolderId) Then
                 errWindow.errDebug(Me, folder.ErrNumber, folder.ErrDescription, True)
                 Exit Sub
             Else
@@ -111,7 +111,7 @@ Partial Public Class dmLog
                 lblName.Text = folder.folderName
             End If
         ElseIf Not String.IsNullOrEmpty(repId) AndAlso Integer.TryParse(repId, objId) Then
-            objType = CESENUM_DMLOG_OBJTYPE.ql_repository
+            objType = CESENUM_DMLOG_OBJTYPE.kObjIsRepository
             rep = New DmRepository(thisConn.m_stateForEsCore3, "")
             If Not rep.GetOne(objId) Then
                 errWindow.errDebug(Me, rep.ErrNumber, rep.ErrDescription, True)

@@ -248,7 +248,7 @@ Public Class dmRelationDoc
         For Each key In dicLibraries.Keys
             For Each doc In dicLibraries(key)
                 datas.Add(New With {.id = doc.docId, .flag = key, .docName = doc.docName, .fn = doc.filenameUser, .caxName = "", _
-                                    .rev = doc.revision, .chkOut = IIf(doc.state = CESENUM_CKEDSTATE.ql_lfcyclephase_released, _
+                                    .rev = doc.revision, .chkOut = IIf(doc.state = CESENUM_DMDOC_STATE.kDmDocStateCheckedout, _
                                                                            IIf(doc.checkoutById = thisConn.m_stateForEsCore3.loginInfo.userId, mRm.GetString("S04097"), mRm.GetString("S04098")), _
                                                                            ""), .lastOpTime = doc.lastOperateTime, .path = doc.pathName, .canDelete = (key = ""), .canDepend = (key = "-->")})
             Next
