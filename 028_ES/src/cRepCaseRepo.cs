@@ -179,6 +179,25 @@ public class cRepCaseRepo : BOSet
         }
     }
 
+    /// <summary>
+    /// Locks or unlocks a case (ES_RepCase.LockState, LockDeleteState): a value of -1 turns the current state
+    /// over (locked to unlocked and back), any other value is set as given.
+    /// </summary>
+    public bool OpenLock(string rcId, int lockState, int lockDeleteState)
+    {
+        string sql = "update ES_RepCase set LockState = case when ? = -1 then 1 - coalesce(LockState, 0) else ? end, "
+            + "LockDeleteState = case when ? = -1 then 1 - coalesce(LockDeleteState, 0) else ? end where RcId = ?";
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "LockState", lockState);
+        ps.SetInt(1, "LockState2", lockState);
+        ps.SetInt(2, "LockDeleteState", lockDeleteState);
+        ps.SetInt(3, "LockDeleteState2", lockDeleteState);
+        ps.SetText(4, "RcId", rcId);
+        if (m_oDba.ExecSql(ref sql, ps)) return true;
+        SetErr(m_oDba.errDescription);
+        return false;
+    }
+
     /// <summary>Records now as the time the case was printed.</summary>
     public bool setPrintTime(string rcId)
     {
