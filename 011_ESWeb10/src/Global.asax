@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="ESWeb10.ESWeb10.Global" %>
