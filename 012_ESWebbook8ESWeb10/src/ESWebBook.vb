@@ -12,6 +12,7 @@ Imports CLDBCommon
 Imports CLDBCommon.ESInterface
 Imports ESWebBook12.EsApi.EsApiHelper
 
+#If DUPLICATE_COPY Then ' 011's ESWebTypes.vb holds the built copy
 Public Enum editStyle
     DisplayNone = -5
     VisibitiHidden = -4
@@ -27,6 +28,7 @@ Public Enum editStyle
     sign = 7
     infoCollection = 8
 End Enum
+#End If
 
 
 <ComClass(ESWebBook.ClassId, ESWebBook.InterfaceId, ESWebBook.EventsId)> _
@@ -87,7 +89,7 @@ Public Class ESWebBook
             If (Me.thisConn.m_stateForEsCore3.db <> db) Then
                 Me.thisConn.m_stateForEsCore3.db = db
                 Me.thisConn.m_stateForEsCore3.loginInfo.appId = appId
-                localDB.NewDB(thisConn, "", True)
+                Global.ESWeb10.ESWeb10.localDB.NewDB(thisConn, "", True)
             End If
             Me.thisConn.m_stateForEsCore3.loginInfo.userId = userId
             wiMsgToServer = ""
