@@ -244,6 +244,8 @@ namespace CLDBCommon
         eNone = unknown,
         kUnknown = unknown,
         NotSet = unknown,
+        // MiviBex.BLL's spellings, and the servers only it names.
+        Kingase = KingBase, PG = PostgreSQL, OceanusBASE = 35, Calcite = 36,
     }
 
     /// <summary>

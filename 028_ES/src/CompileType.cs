@@ -125,6 +125,8 @@ public enum CESEnum_BaseType : int {
     esBaseTypeLink = 7,
     esBaseTypeNText = 8,
     esBaseTypeFpTmp = 11,
+    // The spellings of MiviBex.BLL.
+    BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -988,6 +990,8 @@ public enum CESEnum_SysId : int {
     SysIdFsApp = 95,
     SysIdWebApiSetting = 96,
     SysIdOAuthToken = 97,
+    // The spellings of MiviBex.BLL.
+    ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,

@@ -8,6 +8,15 @@ namespace MiviBex.Model
     /// </summary>
     public class ES_BITableFieldModel
     {
+        // Read by the chart and sync code; not columns of ES_BITableField.
+        public int IsIdField { get; set; }
+        public string TableFldCode { get; set; }
+        public bool IsMapDim { get; set; }
+        public int MapDimFldId { get; set; }
+        public int RefFldId { get; set; }
+        public int? SendOutFld { get; set; }
+        public int ShowField { get; set; }
+
         /// <summary>
         /// Rename and CalFormula start empty and GeoType starts at 0, so an unset field serialises
         /// with empty text, not null.

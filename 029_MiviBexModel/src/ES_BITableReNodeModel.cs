@@ -7,6 +7,10 @@ namespace MiviBex.Model
     /// </summary>
     public class ES_BITableReNodeModel
     {
+        // The template and the relation of a node in a union group.
+        public int TmpId { get; set; }
+        public int RelateId { get; set; }
+
         /// <summary>
         /// Node of a relation group. NodeTableId names the table placed in the node, and NodeTable
         /// holds its loaded model when present.

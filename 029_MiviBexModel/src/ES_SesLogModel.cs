@@ -6,7 +6,7 @@ namespace MiviBex.Model
     /// <summary>
     /// 日志Session对象类
     /// </summary>
-    public class ES_SesLogModel : MiviBex.Common.ES_Session.CESType_Session
+    public class ES_SesLogModel : CESType_Session
     {
         /// <summary>
         /// 临时Session标识
@@ -16,6 +16,7 @@ namespace MiviBex.Model
         /// Session连接的IP
         /// </summary>
         public string Ip { get; set; }
+        public Guid AuthToken { get; set; }
         /// <summary>
         /// Session认证过期时间
         /// </summary>
@@ -23,7 +24,7 @@ namespace MiviBex.Model
         /// <summary>
         /// Session连接值
         /// </summary>
-        public MiviBex.Common.ES_Session.CESTypeConnState Conn { get; set; }
+        public CESTypeConnState Conn { get; set; }
         /// <summary>
         /// 是否是共享报表
         /// </summary>

@@ -370,7 +370,7 @@ namespace MiviBex.DAL
         {
             try
             {
-                using (IDataReader dr = DBWrapper.ExecuteReader(sql, dbName))
+                using (IDataReader dr = DBWrapper.ExecuteReader(sql, dbName, tabelName).CreateDataReader())
                 {
                     var dt = new DataTable(tabelName);
                     dt.Load(dr);

@@ -235,7 +235,7 @@ namespace MiviBex.DAL
         {
             try
             {
-                using (var rs = DBWrapper.ExecuteReader(sql, dbName))
+                using (var rs = DBWrapper.ExecuteReader(sql, dbName, tableName).CreateDataReader())
                 {
                     DataTable dt = new DataTable(tableName);
                     dt.Load(rs);

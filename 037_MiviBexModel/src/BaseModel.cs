@@ -31,6 +31,7 @@ namespace MiviBex.Model
         public string fldname;
         public int sum;
         public int fldtype;
+        public bool IsIndex;
     }
 
     public class MarginModel

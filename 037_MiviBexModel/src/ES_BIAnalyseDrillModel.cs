@@ -5,6 +5,10 @@ namespace MiviBex.Model
 {
     public class ES_BIAnalyseDrillModel
     {
+        // The drill template a board builder made it from (0 none), and the map dimension it shows.
+        public int MobanType { get; set; }
+        public int DimDetailId { get; set; }
+
         public int DrillId { get; set; }
         public int CId { get; set; }
         public string Name { get; set; }

@@ -5,6 +5,8 @@ namespace MiviBex.Model
     /// </summary>
     public class ES_DataFieldModel
     {
+        public string TableFldCode { get; set; }
+
         public int FldId { get; set; }
         public string DataType { get; set; }
         public int DtId { get; set; }

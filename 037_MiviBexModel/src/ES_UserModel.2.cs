@@ -2,6 +2,6 @@ namespace MiviBex.Model
 {
     public partial class ES_UserModel
     {
-        public ESUserRoles Roles { get; set; }
+        public ES.Kernel.BOList<ESUserRole> Roles { get; set; }
     }
 }

@@ -36,5 +36,11 @@ namespace MiviBex.Model
         public string WinSkin { get; set; }
         public string Station { get; set; }
         public int IsDa { get; set; }
+        // The names the BI tables' system variables read (ES_User's columns).
+        public string UserName { get; set; }
+        public string UserLogin { get; set; }
+        public string DispName { get; set; }
+        public string DeptName { get; set; }
+        public string MobilePhone { get; set; }
     }
 }

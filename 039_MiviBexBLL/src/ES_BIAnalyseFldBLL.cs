@@ -9,6 +9,9 @@ namespace MiviBex.BLL
 {
     public class ES_BIAnalyseFldBLL
     {
+        /// <summary>Axis codes: the row axis and the calculated (table-only) axis.</summary>
+        public const int AXIS_R = (int)AnalyseAxisType.Row;
+        public const int AXIS_CAL = 4;
         #region ES_BIAnalyseFldBLL成员方法
 
         /// <summary>

@@ -1,19 +1,13 @@
 using System.Text;
 using System.Data.SqlClient;
 using System.Data;
-using ESBASE;
-using Nurse.Common;
-using ESBASE.Core;
-using ESBASE.Core.IO;
 using System.Runtime.CompilerServices;
 using CLDBCommon;
-using CLDBCommon.Cache;
 using System.Web;
 using MiviBex.Model;
 using MiviBex.BLL;
 using MiviBex.DAL;
 using MiviBex.Common;
-using MiviBex.DataAnalyse;
 
 namespace MiviBex.BLL
 {

@@ -92,7 +92,7 @@ namespace MiviBex.BLL
 							{
 								foreach (ES_BILinkAgeManualFldModel tfld in manual.FldList)
 								{
-									ES_BITableFieldModel eS_BITableFieldModel = srcComponent.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.SrcTableFldId);
+									ES_BITableFieldModel eS_BITableFieldModel = srcComponent.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.TableFldId);
 									ES_BITableFieldModel eS_BITableFieldModel2 = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.DesTableFldId);
 									if (eS_BITableFieldModel != null && eS_BITableFieldModel2 != null && eS_BITableFieldModel.TableFldId == linkageParam.TFid)
 									{

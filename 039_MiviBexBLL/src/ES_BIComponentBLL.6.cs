@@ -40,7 +40,7 @@ namespace MiviBex.BLL
                         IEnumerable<ES_BIAnalyseUserDrillDataModel> dms = component.UserDrillData.Where(p => p.DrillId == fld.DrillId);
                         if (dms.Count() > 0)
                         {
-                            analyseDrillId = dms.Max(p => p.AnalyseDrillId) + 1;
+                            analyseDrillId = dms.Max(p => p.Level) + 1;
                         }
                         ES_BIAnalyseDrillModel drill = component.AnalyseDrillList.FirstOrDefault(p => p.DrillId == fld.DrillId);
                         if (drill == null || drill.Type != 2 && drill.Type != 3 && drill.DrillFldList.Count <= analyseDrillId)
@@ -171,7 +171,7 @@ namespace MiviBex.BLL
                 int tableCount = table.Columns.Count;
                 //标段
                 int axisLen = tableCount - component.AnalyseFldList.Where(push => push.Axis == ES_BIAnalyseFldBLL.AXIS_CAL).Count();
-                List<ES_BIAnalyseFldModel> naseFldList = component.AnalyseFldList.Where(push => push.Axis != ES_BIAnalyseFldBLL.AXIS_CAL).OrderBy(push => push.SortNo).ToList();
+                List<ES_BIAnalyseFldModel> naseFldList = component.AnalyseFldList.Where(push => push.Axis != ES_BIAnalyseFldBLL.AXIS_CAL).OrderBy(push => push.OrderNum).ToList();
                 if (naseFldList.Count == table.Columns.Count)
                 {
                     for (int i = 0; i < table.Rows.Count; i++)

@@ -89,7 +89,7 @@ namespace MiviBex.BLL
                         {
                             // The drill must be in AnalyseDrillList, because FirstOrDefault
                             // returns null otherwise and the next line would throw.
-                            ES_BIAnalyseDrillModel drill = srcComponent.AnalyseDrillList.FirstOrDefault(b => b.Id == fld.DrillId);
+                            ES_BIAnalyseDrillModel drill = srcComponent.AnalyseDrillList.FirstOrDefault(b => b.DrillId == fld.DrillId);
                             drill.CId = cid;
                             // The drill is saved first so the field stores the new drill id
                             // instead of the source component's.
@@ -135,7 +135,7 @@ namespace MiviBex.BLL
                             // A null cell never matches directly. It is looked up under the key
                             // "(null)", so a match list entry with that value can still map it to
                             // a region.
-                            MiviBex.Model.ES_BITableGeoMatchModel geoMatch = geoMatchList.FirstOrDefault(g => g.TableGeoValue == (dr[0] == null ? "(null)" : dr[0].ToString()));
+                            MiviBex.Model.ES_BITableGeoMatchModel geoMatch = geoMatchList.FirstOrDefault(g => g.UserGeoName == (dr[0] == null ? "(null)" : dr[0].ToString()));
                             data.Add(new { name = geoMatch == null ? dr[0] : geoMatch.GeoName, value = dr[index1] });
                             //没匹配上地域
                             if (geoMatch == null)

@@ -6,7 +6,6 @@ using System.Web;
 using CLDBCommon;
 
 using ESCore3;
-using ESCore3.Write;
 using System.Data.SqlClient;
 
 
@@ -23,6 +22,7 @@ namespace MiviBex.BLL
     /// </summary>
     public partial class ES_BIComponentBLL
     {
+        static Dictionary<int, string> pZiaIX4jlD, aOdawTri8H;
         /// <summary>
         /// Runs once per AppDomain before first use of the class, so labels are resolved through
         /// LangHelper in whatever language is current then and never refreshed afterwards.

@@ -93,7 +93,7 @@ namespace MiviBex.BLL
                     }
                     else
                     {
-                        mdl.AnalyseFldList = ES_BIAnalyseFldBLL.GetList(new ES_BIAnalyseFldModel() { CId = model.CId, Status = 1 }, mdl.Table.FieldList).OrderBy(item => item.FldIndex).ToList();
+                        mdl.AnalyseFldList = ES_BIAnalyseFldBLL.GetList(new ES_BIAnalyseFldModel() { CId = model.CId, Status = 1 }, mdl.Table.FieldList).OrderBy(item => item.OrderNum).ToList();
 
                         mdl.AnalyseFilter = ES_BIAnalyseFilterBLL.Get(new ES_BIAnalyseFilterModel() { CId = model.CId });
 
@@ -208,7 +208,7 @@ namespace MiviBex.BLL
                         mdl.Table = ES_BITableBLL.GetList(new ES_BITableModel() { TableId = mdl.TableId, ClassId = -1 }).FirstOrDefault();
                         if (mdl.Table != null)
                         {
-                            mdl.AnalyseFldList = ES_BIAnalyseFldBLL.GetList(new ES_BIAnalyseFldModel() { CId = model.CId, Status = 1 }, mdl.Table.FieldList).OrderBy(item => item.FldIndex).ToList();
+                            mdl.AnalyseFldList = ES_BIAnalyseFldBLL.GetList(new ES_BIAnalyseFldModel() { CId = model.CId, Status = 1 }, mdl.Table.FieldList).OrderBy(item => item.OrderNum).ToList();
                         }
                     }
                     if (mdl.StaticButtonClick == 3)

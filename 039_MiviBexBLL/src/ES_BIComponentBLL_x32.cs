@@ -5,7 +5,6 @@ using System.Text;
 using MiviBex.Common;
 using MiviBex.DAL;
 using MiviBex.Model;
-using ESBasic.Helpers;
 using ESBasic;
 namespace MiviBex.BLL
 {
@@ -63,7 +62,7 @@ namespace MiviBex.BLL
                         // FirstOrDefault can return null if no drill definition has this SortId;
                         // the next line then dereferences it, so every cached DrillId of 1 or more
                         // must match a SortId in AnalyseDrillList.
-                        ES_BIAnalyseDrillModel curDrill = component.AnalyseDrillList.FirstOrDefault(p => p.SortId == filter.DrillId);
+                        ES_BIAnalyseDrillModel curDrill = component.AnalyseDrillList.FirstOrDefault(p => p.DrillId == filter.DrillId);
                         if (curDrill.Type != (int)ES_BIAnalyseDrillType.DrillDownSameFld && curDrill.Type != (int)ES_BIAnalyseDrillType.DrillDownSameEn)
                         {
                             foreach (var param in filter.DrillParams)
@@ -73,7 +72,7 @@ namespace MiviBex.BLL
                                 {
                                     string sRule = "";
                                     string sfilter = "";
-                                    ES_BIAnalyseFldModel baFld = component.AnalyseFldList.FirstOrDefault(p => p.DataField.FldCode == param.TFName);
+                                    ES_BIAnalyseFldModel baFld = component.AnalyseFldList.FirstOrDefault(p => p.BITableField.DataField.FldCode == param.TFName);
                                     if (baFld != null)
                                     {
                                         // Date-part fields are recognised by a marker plus the
@@ -169,7 +168,7 @@ namespace MiviBex.BLL
                                         ES_BITableFieldModel bifld = component.Table.FieldList.FirstOrDefault(p => p.DataField.FldCode == param.TFName);
                                         if (bifld != null)
                                         {
-                                            ES_BIAnalyseFldModel baFld = component.AnalyseFldList.FirstOrDefault(p => p.DataField.FldCode == param.TFName);
+                                            ES_BIAnalyseFldModel baFld = component.AnalyseFldList.FirstOrDefault(p => p.BITableField.DataField.FldCode == param.TFName);
                                             if (baFld != null)
                                             {
                                                 // Example: with id 2 and a code 110101,
@@ -213,7 +212,7 @@ namespace MiviBex.BLL
                                 //只有一个，最后下钻的
                                 foreach (var param in drillData.Last().DrillParams)
                                 {
-                                    if (component.AnalyseFldList.FirstOrDefault(p => p.DataField.FldCode == param.TFName) != null)
+                                    if (component.AnalyseFldList.FirstOrDefault(p => p.BITableField.DataField.FldCode == param.TFName) != null)
                                     {
                                         ES_BITableFieldModel bifld = component.Table.FieldList.FirstOrDefault(p => p.DataField.FldCode == param.TFName);
                                         if (bifld == null)
@@ -266,7 +265,7 @@ namespace MiviBex.BLL
                     {
                         // As above, a DrillId with no matching SortId gives null and fails on the
                         // next line.
-                        ES_BIAnalyseDrillModel drillModel = component.AnalyseDrillList.FirstOrDefault(p => p.SortId == drillId);
+                        ES_BIAnalyseDrillModel drillModel = component.AnalyseDrillList.FirstOrDefault(p => p.DrillId == drillId);
                         if (drillModel.Type != (int)ES_BIAnalyseDrillType.DrillDownSameFld && drillModel.Type != (int)ES_BIAnalyseDrillType.DrillDownSameEn)
                         {
                             //找到此次为最后一次下钻事件
@@ -287,7 +286,7 @@ namespace MiviBex.BLL
                                     // field is left unchanged.
                                     if (drillFld.Count > lastDrill.Level)
                                     {
-                                        bifld.BITableField = component.AnalyseDrillList.FirstOrDefault(p => p.SortId == drillId).DrillFldList[lastDrill.Level];
+                                        bifld.BITableField = component.AnalyseDrillList.FirstOrDefault(p => p.DrillId == drillId).DrillFldList[lastDrill.Level];
                                     }
                                 }
                             }
@@ -295,7 +294,7 @@ namespace MiviBex.BLL
                         else if (drillModel.Type == (int)ES_BIAnalyseDrillType.DrillDownSameFld || drillModel.Type == (int)ES_BIAnalyseDrillType.DrillDownSameEn)
                         {
                             var bifld = component.AnalyseFldList.FirstOrDefault(p => p.DrillId == drillId); //找到过滤字段
-                            var bifldDrillId = component.AnalyseDrillList.FirstOrDefault(p => p.SortId == drillId);
+                            var bifldDrillId = component.AnalyseDrillList.FirstOrDefault(p => p.DrillId == drillId);
                             // Same-field and same-entity drills always reset the field to the
                             // first entry of DrillFldList, which must not be empty.
                             if (bifld != null && bifldDrillId != null)

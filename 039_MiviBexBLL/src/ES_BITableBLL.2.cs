@@ -558,7 +558,7 @@ namespace MiviBex.BLL
                                         // Task columns are matched by task id against
                                         // TableFldCode, not by field code.
                                         var tableFld2 = biTable2.FieldList.FirstOrDefault(
-                                            x => x.TableFldCode == task.TId);
+                                            x => x.TableFldCode == task.TId.ToString());
 
                                         if (tableFld2 == null)
                                         {

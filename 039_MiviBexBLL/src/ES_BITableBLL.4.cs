@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Runtime.CompilerServices;
-using Common;
 using MiviBex.Common;
 using MiviBex.Model;
 using MiviBex.DAL;
@@ -19,17 +18,17 @@ namespace MiviBex.BLL
             biTable = Get(new ES_BITableModel { TableId = biTable.TableId });
             var fldList = from fld in biTable.FieldList
                           where fld.RefFldId > -1
-                          orderby fld.Idx
+                          orderby fld.OrderNum
                           select fld;
             var nodeList = from node in ES_BITableReNodeBLL.GetList(new ES_BITableReNodeModel { TableId = biTable.TableId })
-                           orderby node.Idx
+                           orderby node.NodeId
                            select node;
             var grpList = from grp in ES_BITableReGroupBLL.GetList(new ES_BITableReGroupModel { TableId = biTable.TableId })
-                          orderby grp.Idx
+                          orderby grp.GroupId
                           select grp;
 
             var relationList = from r in ES_BITableRelationBLL.GetList(new ES_BITableRelationModel { TableId = biTable.TableId })
-                          orderby r.Idx
+                          orderby r.ReId
                           select r;
 
             if (biTable.FieldList == null || biTable.FieldList.Count == 0 || fldList.Count() == 0 ||
@@ -361,7 +360,7 @@ namespace MiviBex.BLL
                 {
                     var ltfid = ES_BITableReFldBLL.Get(new ES_BITableReFldModel { ReId = r.ReId }).LTableFldId;
                     var rList = ES_BITableReNodeBLL.GetList(new ES_BITableReNodeModel{ GroupId = r.LGroupId});
-                    ES_BITableReNodeModel lNode = rList.FirstOrDefault(n => (new[] { r.LGroupId, r.LNodeId }).Contains(n.NodeId) && n.FieldList.Exists(f => f.TableFldId == ltfid));
+                    ES_BITableReNodeModel lNode = rList.FirstOrDefault(n => (new[] { r.LGroupId, r.LNodeId }).Contains(n.NodeId) && n.NodeTable.FieldList.Exists(f => f.TableFldId == ltfid));
                     lGrpSql = grpSqlDict[r.LGroupId];
                     if (r.ReType == (int)ERelationType.UNION_LEFT)
                     {
@@ -380,7 +379,7 @@ namespace MiviBex.BLL
                 }
                 else
                 {
-                    var lNode = nodeList.FirstOrDefault(n => new[] { r.LGroupId, r.LNodeId }.Contains(n.NodeId) && n.FieldList.Exists(f => f.TableFldId == r.LTableFldId));
+                    var lNode = nodeList.FirstOrDefault(n => new[] { r.LGroupId, r.LNodeId }.Contains(n.NodeId) && n.NodeTable.FieldList.Exists(f => r.ReFldList.Exists(rf => rf.LTableFldId == f.TableFldId)));
                     lGrpSql = lNode.NodeTable.DataView;
 
                     if (r.ReType == (int)ERelationType.UNION_LEFT && unionGroupSrcNode == null)
@@ -423,7 +422,7 @@ namespace MiviBex.BLL
                 }
                 else
                 {
-                    var rNode = nodeList.FirstOrDefault(n => new[] { r.RGroupId, r.RNodeId }.Contains(n.NodeId) && n.FieldList.Exists(f => f.TableFldId == r.RTableFldId));
+                    var rNode = nodeList.FirstOrDefault(n => new[] { r.RGroupId, r.RNodeId }.Contains(n.NodeId) && n.NodeTable.FieldList.Exists(f => r.ReFldList.Exists(rf => rf.RTableFldId == f.TableFldId)));
                     rGrpSql = rNode.NodeTable.DataView;
                     foreach (ES_BITableFieldModel nodeTableField in GetFinalFldList(rNode.NodeTable))
                     {

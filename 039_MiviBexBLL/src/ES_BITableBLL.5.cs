@@ -1,14 +1,6 @@
-using ESBASE;
-using ESBASE.Common;
-using ESBASE.Core.MetaData;
-using ESDBUtility;
-using MiviBex.BLL.Tools;
 using MiviBex.Common;
 using MiviBex.DAL;
 using MiviBex.Model;
-using MiviBex.Portal;
-using MiviBex.Portal.DateTime;
-using QzCmp;
 using System;
 using System.Collections.Generic;
 using System.Linq;

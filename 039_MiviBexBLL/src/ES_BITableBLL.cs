@@ -6,7 +6,6 @@ namespace MiviBex.BLL
     using System.Linq;
     using System.Runtime.CompilerServices;
 
-    using MiviBex.Common.Attribute;
     using MiviBex.DAL;
     using MiviBex.Model;
     using MiviBex.Common;
@@ -275,7 +274,7 @@ namespace MiviBex.BLL
             ES_BITableDAL.GenDataView(model, ES_ApplicationBLL.GetDBName(), ref errMsg);
         }
 
-        public static List<ES_BITableModel> GetList(ES_BITableModel model)
+        public static List<ES_BITableModel> GetList(ES_BITableModel model = null)
         {
             List<ES_BITableModel> lstTable = ES_BITableDAL.GetList(model, ES_ApplicationBLL.GetDBName());
             foreach (ES_BITableModel tableModel in lstTable)

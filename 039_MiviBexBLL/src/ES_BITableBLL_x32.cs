@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.CompilerServices;
-using CoreFramework;
-using DataWarehouse;
 using MiviBex.Common;
 using MiviBex.DAL;
 using MiviBex.Model;
@@ -27,7 +25,7 @@ namespace MiviBex.BLL
                 List<ES_DataTableModel> tableList = ES_DataTableBLL.GetList(new ES_DataTableModel() { DsId = dsId});
                 foreach (ES_DataTableModel dstTable in tableList)
                 {
-                    string fullName = GetFullTableName((CESEnum_DBMSType) dstSrc.DbmsType, dstSrc.LnkServerName, dstTable.RealName, dstTable.Schem, dstTable.Catalog);
+                    string fullName = GetQualifiedTableName((CESEnum_DBMSType) dstSrc.DbmsType, dstSrc.LnkServerName, dstTable.RealName, dstTable.Schem, dstTable.Catalog);
                     // Datasets built from a source table sit in class 2000000 + DsId, the same id
                     // GetZNode gives that data source's folder node. A DsId of 7 gives class
                     // 2000007. The DtId check keeps a table from matching a dataset of another
@@ -115,7 +113,7 @@ namespace MiviBex.BLL
         {
             List<ES_TmpClassModel> classList = ES_TmpClassBLL.GetList();
             var zNodes =
-                classList.Select(m => new { id = m.ClassId, pId = m.ParentId, name = m.ClassName, open = false, isLeaf = false, iconOpen = IconDict[m.Icon], ObjId = 0, TableId = 0, BuiltIn = 0, TableName = (string) null }).ToList();
+                classList.Select(m => new { id = m.ClassId, pId = m.SuperId, name = m.ClassName, open = false, isLeaf = false, iconOpen = IconDict[(int) CESEnum_ZTreeIcon.TreeFolder], ObjId = 0, TableId = 0, BuiltIn = 0, TableName = (string) null }).ToList();
             zNodes.Add(new { id = 1000000, pId = 0, name = LangHelper.GetString("bisys_DataSet"), open = false, isLeaf = false, iconOpen = IconDict[(int) CESEnum_ZTreeIcon.TreeFolder], ObjId = 0, TableId = 0, BuiltIn = 0, TableName = LangHelper.GetString("bisys_DataSet") });
             List<ES_DataSourceModel> srcList = ES_DataSourceBLL.GetList();
             foreach (ES_DataSourceModel model in srcList)
@@ -174,7 +172,7 @@ namespace MiviBex.BLL
                 treeFldId++;
                 // Table names are cut to 20 characters for display. TableName keeps the full name
                 // for lookups.
-                zNodes.Add(new { id = treeTableId, pId = 0, name = table.TableName.SafeSubString(20, true), open = false, isLeaf = false, iconOpen = IconDict.Keys.Contains(table.BuiltIn) ? IconDict[table.BuiltIn] : IconDict[(int) CESEnum_ZTreeIcon.TreeTable], ObjId = table.ObjId, TableId = table.TableId, BuiltIn = "", FullFldName = "" });
+                zNodes.Add(new { id = treeTableId, pId = 0, name = table.TableName.ToSubString(20, true), open = false, isLeaf = false, iconOpen = IconDict.Keys.Contains(table.BuiltIn) ? IconDict[table.BuiltIn] : IconDict[(int) CESEnum_ZTreeIcon.TreeTable], ObjId = table.ObjId, TableId = table.TableId, BuiltIn = "", FullFldName = "" });
                 foreach (ES_BITableFieldModel fld in table.FieldList)
                 {
                     string fldName = GetFldName(fld);
@@ -240,7 +238,7 @@ namespace MiviBex.BLL
             {
                 treeTableId++;
                 treeFldId++;
-                zNodes.Add(new { id = treeTableId, pId = 0, name = table.TableName.SafeSubString(20, true), open = false, isLeaf = false, iconOpen = IconDict.Keys.Contains(table.BuiltIn) ? IconDict[table.BuiltIn] : IconDict[(int) CESEnum_ZTreeIcon.TreeTable], ObjId = table.ObjId, TableId = table.TableId, BuiltIn = "", FullFldName = "" });
+                zNodes.Add(new { id = treeTableId, pId = 0, name = table.TableName.ToSubString(20, true), open = false, isLeaf = false, iconOpen = IconDict.Keys.Contains(table.BuiltIn) ? IconDict[table.BuiltIn] : IconDict[(int) CESEnum_ZTreeIcon.TreeTable], ObjId = table.ObjId, TableId = table.TableId, BuiltIn = "", FullFldName = "" });
                 foreach (ES_BITableFieldModel fld in table.FieldList)
                 {
                     // The match is by FldId against the main dataset's fields, so a field of a

@@ -23,7 +23,7 @@ namespace MiviBex.BLL
             var bRet = true;
             if(model.DbmsType == 0) //SQL
             {
-                bRet = dbAgent.CanConnect(model.DbmsType, model.DataSrc, model.Port, model.Db, model.UId, model.Pwd, null);
+                bRet = dbAgent.CanConnect((CESEnum_DBMSType)model.DbmsType, model.DataSrc, model.Port, model.Db, model.UId, model.Pwd, null);
                 if (!bRet)
                     errMsg = dbAgent.ErrDesc ?? "";
             }          

@@ -52,7 +52,7 @@ namespace MiviBex.BLL
         /// <param name="objId">视图Id</param>
         /// <param name="stdType">条件类型</param>
         /// <returns>大纲填报单个格进行填报要求条件列表</returns>
-        public static List<ES_FillStdModel> GetListByObjId(int objId, int stdType)
+        public static List<ES_FillStdModel> GetListByObjId(int objId, int stdType = 0)
         {
             // stdType is passed through unchanged. Callers pick the condition type here, and one
             // objId can hold several condition lists.

@@ -62,7 +62,7 @@ namespace MiviBex.BLL
 			return ES_TmpClassDAL.Get(model, ES_ApplicationBLL.GetDBName());
 		}
 
-		public static List<ES_TmpClassModel> GetList(ES_TmpClassModel model)
+		public static List<ES_TmpClassModel> GetList(ES_TmpClassModel model = null)
 		{
 			List<ES_TmpClassModel> list = ES_TmpClassDAL.GetList(model, ES_ApplicationBLL.GetDBName());
 			// Sorting by OrdNum here gives every caller, including GetZNode, the same sibling

@@ -19,6 +19,12 @@ namespace MiviBex.Common
             return obj != null ? obj.ToString() : string.Empty;
         }
 
+        /// <summary>A formattable value (a date, a number) in the format; others as ToString.</summary>
+        public static string ToString(object obj, string format)
+        {
+            return string.IsNullOrEmpty(format) || !(obj is IFormattable f) ? ToString(obj) : f.ToString(format, null);
+        }
+
         public static string ToStr(this object obj)
         {
             return ToString(obj);
@@ -89,7 +95,7 @@ namespace MiviBex.Common
             return s.Split(seperator);
         }
 
-        public static int[] ToInt32Array(string s, char seperator = ',')
+        public static int[] ToInt32Array(this string s, char seperator = ',')
         {
             return ToStringArray(s, seperator).Select(x => ToInt32(x)).ToArray();
         }
@@ -99,7 +105,7 @@ namespace MiviBex.Common
             return string.Join(",", nums);
         }
 
-        public static string ToArrayString(string[] strs)
+        public static string ToArrayString(this string[] strs)
         {
             return string.Join(",", strs).TrimEnd(',');
         }

@@ -13,6 +13,7 @@ namespace MiviBex.Common
         ok = ok200,
         successCode = ok200,
         ERR_SUCCESS = ok200,
+        成功 = ok200,
 
         ConnectServerFail = 101,
         err103 = 103,
@@ -48,5 +49,6 @@ namespace MiviBex.Common
         ERROR_NOTFOUNDRES = 404,
         err_other = 500,
         ERR_UNKNOWN = err_other,
+        失败 = err_other,
     }
 }

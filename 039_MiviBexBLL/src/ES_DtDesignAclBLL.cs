@@ -1,0 +1,53 @@
+using System.Collections.Generic;
+using MiviBex.DAL;
+using MiviBex.Model;
+
+namespace MiviBex.BLL
+{
+    /// <summary>
+    /// 数据表设计权限 (ES_DtDesignAcl): a user's query, design and analysis rights on a BI table.
+    /// An administrator has them all.
+    /// </summary>
+    public partial class ES_DtDesignAclBLL
+    {
+        public static bool IsAdmin(ES_SesLogModel user)
+        {
+            var model = user == null ? null : ES_UserBLL.GetUserById(user.UserId);
+            return model != null && model.IsAdmin == 1;
+        }
+
+        public static bool AclOfAnalysis(int tableId, ES_SesLogModel user)
+        {
+            if (IsAdmin(user)) return true;
+            var acl = Get(new ES_DtDesignAclModel { UserId = user.UserId, TableId = tableId });
+            return acl != null && acl.Analysis == 1;
+        }
+
+        public static bool AclOfDgn(int tableId, ES_SesLogModel user)
+        {
+            if (IsAdmin(user)) return true;
+            var acl = Get(new ES_DtDesignAclModel { UserId = user.UserId, TableId = tableId });
+            return acl != null && acl.Dgn == 1;
+        }
+
+        public static int Add(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.Add(model, ES_ApplicationBLL.GetDBName());
+        }
+
+        public static int Update(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.Update(model, ES_ApplicationBLL.GetDBName());
+        }
+
+        public static ES_DtDesignAclModel Get(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.Get(model, ES_ApplicationBLL.GetDBName());
+        }
+
+        public static List<ES_DtDesignAclModel> GetList(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.GetList(model, ES_ApplicationBLL.GetDBName());
+        }
+    }
+}
