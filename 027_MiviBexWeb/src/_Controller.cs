@@ -15,7 +15,7 @@ namespace MiviBex.Web
         public HttpRequest GetRequest()
         {
             // This is the static context, not the controller's HttpContextBase property.
-            return HttpContext.Current.Request;
+            return System.Web.HttpContext.Current.Request;
         }
         /// <summary>
         /// 获取当前HTTP上下文
@@ -23,7 +23,7 @@ namespace MiviBex.Web
         /// <returns></returns>
         public HttpContext GetHttpContext()
         {
-            return HttpContext.Current;
+            return System.Web.HttpContext.Current;
         }
     }
 }

@@ -560,6 +560,7 @@ public enum CESEnum_LogType : int {
     UserOperation = 1,
     ErrorOccur = 2,
     Backup = 3,
+    insertRecord = UserOperation, // MiviBex.Web's spelling
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>

@@ -28,6 +28,14 @@ namespace MiviBex.Model
         public const int METRICS_STAT = (int)AnalyseAxisType.Value;
     }
 
+    /// <summary>Date grouping of a field (the codes of ES_DictionaryBLL's GlobalDict_DateGroupType).</summary>
+    public enum EDateGroupType { None = 0, Year = 1, HalfYear = 2, Quarter = 3, Month = 4, Week = 5, Day = 6, DateTime = 7 }
+
+    public enum EDataFieldType { Number = 1, String = 2, DateTime = 3 }
+
+    /// <summary>Component kinds of ES_BIComponent.ChartType below the charts: 2 is the pivot table.</summary>
+    public enum ChartType { Table = 1, PivotTable = 2, List = 3 }
+
     public enum ColType { SQLNumber = 1, SQLString = 2, SQLDate = 3 }
 
     public static class EnumBI
@@ -49,7 +57,7 @@ namespace MiviBex.Model
 
     public enum FilterTypeEnum { Combox = 1, Check = 2, Radio = 3, Numeric = 4, Numeric2 = 5, Numeric3 = 6, Date = 7, DateFromTo = 8 }
 
-    public enum FormatType { Default = 0, Number = 1, Percent = 2, Currency = 3 }
+    public enum FormatType { Default = 0, Number = 1, Percent = 2, Currency = 3, Date = 4 }
 
     /// <summary>Fast calculations of an analyse field; the growth ones stand between FastGrass and Market.</summary>
     public enum BIComponentFunc { None = 0, FastGrass = 1, Grow = 2, GrowRate = 3, Market = 4 }

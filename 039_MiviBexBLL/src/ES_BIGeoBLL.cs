@@ -63,7 +63,7 @@ namespace MiviBex.BLL
         /// 获取列表
         /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
-        public static List<ES_BIGeoModel> GetList(ES_BIGeoModel model)
+        public static List<ES_BIGeoModel> GetList(ES_BIGeoModel model = null)
         {
             return ES_BIGeoDAL.GetList(model, ES_ApplicationBLL.GetDBName(0));
         }

@@ -55,6 +55,21 @@ namespace MiviBex.BLL
             // list gives an empty JSON array.
             return nodes.ToList().ToJson();
         }
+
+        /// <summary>
+        /// 角色Json树, the roles under their classes, the ones in selRoleIds checked.
+        /// </summary>
+        public static string GetRoleClassZNode(int[] selRoleIds)
+        {
+            var nodes = GetList(null).Select(n => new
+            {
+                id = n.RoleId,
+                pId = n.ClassId,
+                name = n.RoleName,
+                @checked = selRoleIds != null && selRoleIds.Contains(n.RoleId)
+            });
+            return nodes.ToList().ToJson();
+        }
 		#endregion  成员方法
     }
 }

@@ -33,7 +33,7 @@ namespace MiviBex.BLL
             {
                 // The backup file is named after the session id. A new session id therefore never
                 // finds an older file.
-                var spath = HttpContext.Current.Server.MapPath("~/_upload/.config/") + HttpContext.Current.Session.SessionID;
+                var spath = HttpContext.Current.Server.MapPath("~/UpFiles/Temp/") + "user_" + HttpContext.Current.Session.SessionID;
                 if (FileHelper.IsExist(spath))
                 {
                     var content = EncryptHelper.DecryptMessage(FileHelper.ReadFile(spath));
@@ -234,7 +234,7 @@ namespace MiviBex.BLL
         /// 返回100,则继续处理，否则返回错误码
         /// </summary>
         public static ErrCode CheckAuth(string url,
-            string token, int objId = 0, int tableId = 0)
+            string token, int objId = 0, int tableId = 0, int cId = 0, int srcCId = 0)
         {
             // If the token is blank or "null", the session or file login is used. Otherwise only
             // the token is used, with no fallback.
@@ -286,10 +286,23 @@ namespace MiviBex.BLL
         /// <param name="uid">用户名</param>
         /// <param name="pwd">密码</param>
         /// <returns>连接成功返回空字符，失败则返回错误信息</returns>
-        public static string TestConnect(string server = "", string uid = "", string pwd = "")
+        public static string TestConnect(CLDBCommon.DBMSTypes dbmsType, string server = "", int port = 0, string uid = "", string pwd = "", string driver = "")
         {
             // Empty arguments make the DAL read the connection settings from configuration.
             return ES_SesLogDAL.TestConnect(server, uid, pwd);
+        }
+
+        /// <summary>
+        /// 重新计算token过期时间: the login of this session lasts two more hours.
+        /// </summary>
+        public static void ResetTokenExpire()
+        {
+            var session = GetByCache();
+            if (session != null)
+            {
+                session.AuthTokenExpire = DateTime.Now.AddHours(2);
+                SaveDict(session);
+            }
         }
 	}
 }

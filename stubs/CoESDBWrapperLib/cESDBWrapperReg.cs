@@ -11,6 +11,8 @@ namespace CoESDBWrapperLib_x64
         bool RegVerLogin(string serverIniInfo, string db, string clnVersion, out string serverVersion);
         string ESAddSession(string sessionInfo);
         bool D6D7BD26(out int year, out int month, out int day);
+        bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture);
+        bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh);
     }
 
     public class cESDBWrapperRegClass : cESDBWrapperReg
@@ -37,6 +39,21 @@ namespace CoESDBWrapperLib_x64
         {
             Refuse();
             return "";
+        }
+
+        /// <summary>The licence and edition check of a web login (MiviBex): refuses.</summary>
+        public bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture)
+        {
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The same check giving the licensed feature level and edition: refuses, with none.</summary>
+        public bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh)
+        {
+            feature = edition = mainJlh = 0;
+            Refuse();
+            return false;
         }
 
         /// <summary>The licence date: never given.</summary>

@@ -4,7 +4,6 @@ using Newtonsoft.Json.Linq;
 using MiviBex.BLL;
 using MiviBex.Common;
 using MiviBex.Model;
-using MiviBex.Web.Class;
 using System;
 using System.Collections.Generic;
 using System.Linq;

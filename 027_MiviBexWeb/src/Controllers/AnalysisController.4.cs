@@ -86,11 +86,11 @@ namespace MiviBex.Web.Controllers
             // of raw fields.
             foreach (var item in srcComponent.Table.FieldList)
             {
-                item.Rename = ES_BITableBLL.GetFldName(item, false);
+                item.Rename = ES_BITableBLL.GetFldName(item);
             }
             foreach (var item in desComponent.Table.FieldList)
             {
-                item.Rename = ES_BITableBLL.GetFldName(item, false);
+                item.Rename = ES_BITableBLL.GetFldName(item);
             }
             // When the target component has a parent, the components whose parent is the target
             // are also passed to the view.

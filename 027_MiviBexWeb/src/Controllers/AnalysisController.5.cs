@@ -83,7 +83,7 @@ namespace MiviBex.Web.Controllers
 
         public ActionResult ChartEdit()
         {
-            SessionLogModel s = ES_SesLogBLL.GetByCache();
+            ES_SesLogModel s = ES_SesLogBLL.GetByCache();
             if (s == null)
             {
                 ViewBag.Msg = LangHelper.GetString("R65521", "请从单点登录进入，如果使用的单点登录，请联系系统管理员"); return View("~/Views/Help/Msg.cshtml");

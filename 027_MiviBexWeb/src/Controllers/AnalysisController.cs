@@ -25,7 +25,7 @@ namespace MiviBex.Web.Controllers
             ViewBag.IsMobile = CommonHelper.IsMoblie(Request.UserAgent);
             if (!ViewBag.IsMobile)
             {
-                ViewBag.ZNodes = ES_BIDashBoardBLL.GetZNode(BaseInfo.UserModel, false, 0, false, false, false, true);
+                ViewBag.ZNodes = ES_BIDashBoardBLL.GetZNode(BaseInfo.UserModel, false, 0, false, false, false);
             }
             ViewBag.User = BaseInfo.UserModel;
             ViewBag.Token = BaseInfo.Token;

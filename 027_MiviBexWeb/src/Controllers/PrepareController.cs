@@ -58,7 +58,7 @@ namespace MiviBex.Web.Controllers
                 {
                     string errMsg = "";
                     tableModel.DataView = tableModel.DataView.ToSqlTop(100);
-                    ViewBag.Table = ES_BITableBLL.GetTable(tableModel, BaseInfo.UserModel, out errMsg);
+                    ViewBag.Table = ES_BITableBLL.GetTable(tableModel, BaseInfo.UserModel, ref errMsg);
                     ViewBag.ErrMsg = errMsg;
                 }
             }
@@ -372,7 +372,7 @@ namespace MiviBex.Web.Controllers
                 {
                     string errMsg = "";
                     tableModel.DataView = tableModel.DataView.ToSqlTop(100);
-                    ViewBag.Table = ES_BITableBLL.GetTable(tableModel, BaseInfo.UserModel, out errMsg);
+                    ViewBag.Table = ES_BITableBLL.GetTable(tableModel, BaseInfo.UserModel, ref errMsg);
                     if (!string.IsNullOrWhiteSpace(errMsg))
                     {
                         ViewBag.Msg = errMsg;

@@ -25,6 +25,7 @@ namespace CLDBCommon
         Service = 5,
 
         MiviBex = 6,
+        netBI = MiviBex, // MiviBex.Web's spelling
     }
 
     public enum CESEnum_CompOp
@@ -158,6 +159,9 @@ namespace CLDBCommon
         kloginNeedEmailVerCode, //需要邮箱验证码
         kloginEmailVerCodeErr,//邮箱验证码错误 
         kloginEmailVerCodeExpireTime,//邮箱验证码已过期
+        // The results MiviBex.Web tells apart, under its spellings.
+        exceedLimit, exceedLimitWithPwdErr, notBindPhone, notInAllowTime, errPhoneMacthed, notSetEmail,
+        errorIpAddr = kLoginIpNotValid, verCodeNotEqual = kloginVerCodeErr,
     }
 
     //登陆方式
@@ -187,6 +191,7 @@ namespace CLDBCommon
         logWpsJsCln = 10, //wps的JS客户端登录
 
         logFs = 11,
+        net = logESBI, // MiviBex.Web's spelling
 
     }
 

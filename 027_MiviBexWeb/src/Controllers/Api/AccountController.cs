@@ -6,7 +6,6 @@ using System.Web;
 using System.Web.Http;
 using MiviBex.BLL;
 using MiviBex.Common;
-using MiviBex.ES;
 using MiviBex.Model;
 
 namespace MiviBex.Web.Controllers.Api
@@ -133,7 +132,7 @@ namespace MiviBex.Web.Controllers.Api
                 }
                 else if (rt.loginErrResult == CESEnum_LoginErrResult.exceedLimitWithPwdErr)
                 {
-                    var cf = new CoESDBWrapperLib_x64.cESDBWrapperReg();
+                    var cf = new CoESDBWrapperLib_x64.cESDBWrapperRegClass();
                     if (!cf.Connect(s.server, s.port, s.getProxyInfo(), s.db, s.token, (int)s.dbmsType, (int)s.dbDriverType, s.isLocal, 1, System.Threading.Thread.CurrentThread.CurrentUICulture.Name.ToLower()))
                     {
                         return new RetInfo(ErrCode.RecordPowerLimit, cf.errDescription).ToResMsg();
@@ -144,7 +143,7 @@ namespace MiviBex.Web.Controllers.Api
             int feature = 0; 
             int edition = 0;
             int mainJlh = 0;
-            var reg = new CoESDBWrapperLib_x64.cESDBWrapperReg();
+            var reg = new CoESDBWrapperLib_x64.cESDBWrapperRegClass();
             if (!reg.Connect(s.server, s.port, s.db, s.token, (int)s.dbmsType, (int)s.dbDriverType, s.isLocal, 1, s.loginInfo.sesId, s.clientInfo.version, out feature, out edition, out mainJlh))
             {
                 return new RetInfo(ErrCode.ConnectServerFail, EnumExtensions.GetDescription(ErrCode.ConnectServerFail)).ToResMsg();

@@ -321,7 +321,7 @@ namespace MiviBex.Web.Controllers.Api
                 if (theme != null)
                 {
                     theme.IsDefault = 0;
-                    theme.BuiltIn = false;
+                    theme.IsSys = false;
                     theme.ThemeName += "_" + RandomHelper.RandCode(4, RandomType.Number);
                     ES_BIThemeBLL.Add(theme);
                 }

@@ -77,7 +77,7 @@ namespace MiviBex.Common
             return result;
         }
 
-        public static bool ToBoolean(object obj)
+        public static bool ToBoolean(this object obj)
         {
             bool result;
             bool.TryParse(ToString(obj), out result);

@@ -4,7 +4,7 @@ using System.Web.UI.HtmlControls;
 
 namespace MiviBex.Common
 {
-    public class HtmlTableHelper
+    public static class HtmlTableHelper
     {
         /// <summary>
         /// 行分隔符
@@ -21,7 +21,7 @@ namespace MiviBex.Common
 
         public static readonly string nullFlag = "HtmlTableUtil_NULL_FLAG";
 
-        public static HtmlTable String2HtmlTable(string data)
+        public static HtmlTable String2HtmlTable(this string data)
         {
             HtmlTable table = new HtmlTable();
 
@@ -47,7 +47,7 @@ namespace MiviBex.Common
             return table;
         }
 
-        public static DataTable HtmlTable2DataTable(HtmlTable htmlTable)
+        public static DataTable HtmlTable2DataTable(this HtmlTable htmlTable)
         {
             DataTable table = new DataTable();
 

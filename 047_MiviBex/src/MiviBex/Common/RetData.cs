@@ -54,6 +54,8 @@ namespace MiviBex.Common
         {
         }
 
+        public RetModel(T t) : this((int)ErrCode.ok200, "", t) { }
+
         public RetModel(int status, string msg, T t) : base(status, msg)
         {
             data = t;
