@@ -20,7 +20,7 @@ namespace CLDBCommon
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
     /// as SQL Server converts literals.
     /// </summary>
-    internal static class SqlServerDialect
+    public static class SqlServerDialect
     {
         private static readonly HashSet<string> s_installed = new HashSet<string>();
 
@@ -112,7 +112,7 @@ namespace CLDBCommon
             return "select * from " + name + "(" + args + ")";
         }
 
-        internal static string ToPostgreSql(string sql)
+        public static string ToPostgreSql(string sql)
         {
             sql = ProcedureCall(sql) ?? sql;
             StringBuilder sb = new StringBuilder(sql.Length + 16);

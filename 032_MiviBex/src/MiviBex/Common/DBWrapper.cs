@@ -445,6 +445,8 @@ namespace MiviBex.Common
             // postgreSQL
             else if (DBMSType == DBMSTypes.PostgreSQL)
             {
+                // The PostgreSQL family takes the SQL Server text of the DAL as Kingbase's compatible mode does.
+                sql = CLDBCommon.SqlServerDialect.ToPostgreSql(sql);
                 if (sql.Contains("with (nolock)"))
                 {
                     sql = sql.Replace("with (nolock)", "");

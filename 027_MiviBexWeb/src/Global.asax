@@ -1,0 +1,1 @@
+<%@ Application Codebehind="Global.asax.cs" Inherits="MiviBex.Web.MvcApplication" Language="C#" %>
