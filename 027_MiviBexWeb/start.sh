@@ -3,12 +3,13 @@
 # behind nginx on 127.0.0.1:<http port> (Debian's xsp4 does not start on this Mono).
 #   027_MiviBexWeb/start.sh [http port, default 8090] [fcgi port, default 9090]   -> prints the two pids
 #   027_MiviBexWeb/start.sh stop [http port]
+# SITE=<folder> hosts a copy of the site (Web.config, Global.asax, Views, bin) instead of 027_MiviBexWeb/src.
 HTTP=${1:-8090}
 if [ "$1" = stop ]; then
   HTTP=${2:-8090}; kill $(cat /tmp/mivibex-$HTTP/pids) 2>/dev/null; exit 0
 fi
 FCGI=${2:-9090}
-SITE=$(cd "$(dirname "$0")/src" && pwd)
+SITE=${SITE:-$(cd "$(dirname "$0")/src" && pwd)}
 RUN=/tmp/mivibex-$HTTP
 mkdir -p $RUN
 cat > $RUN/nginx.conf <<CONF

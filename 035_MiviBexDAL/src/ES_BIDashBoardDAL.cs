@@ -261,7 +261,7 @@ namespace MiviBex.DAL
 									[OnlineRefreshSpan],
 									[CreateUser],
 									[CreateUserId],
-									[ThemeId] 
+									[ThemeId], [Status], [SharePublish], [SharePwd], [ShareExpDate], [OnlinePublish] 
                             FROM ES_BIDashBoard WHERE 1=1 ");
             
             if (model != null)

@@ -102,3 +102,75 @@ create table if not exists T_BI_ANALYSE_FILTER (
     FilterCond text,
     RuleSpec text
 );
+
+create table if not exists ES_BIDashBoard (
+    ObjId int primary key,
+    BoardName varchar(200),
+    ClassId int default 0,
+    Status boolean not null default true,
+    SharePublish boolean not null default false,
+    SharePublishUrl varchar(500),
+    SharePwd varchar(200),
+    ShareExpDate timestamp not null default '1900-01-01',
+    OnlinePublish boolean not null default false,
+    OnlineRefreshSpan int default 0,
+    ReportPublish boolean not null default false,
+    CreateUser varchar(100),
+    CreateTime timestamp,
+    CreateUserId int,
+    ThemeId int default 0,
+    BoOrdNum int default 0
+);
+
+create table if not exists ES_BIComponent (
+    Id serial,
+    CId int primary key,
+    TableId int default 0,
+    ObjId int,
+    Title varchar(200),
+    TitleHtml text,
+    ParentCId int default 0,
+    BGColor varchar(50),
+    HintStyle varchar(200),
+    Interval int default 0,
+    SQLTxt text,
+    Type int default 0,
+    StaticType int default 0,
+    StaticTxt text,
+    StaticPic varchar(500),
+    StaticPicJump varchar(500),
+    StaticPageURL varchar(500),
+    StaticButtonType int default 0,
+    StaticButtonPic varchar(500),
+    StaticButtonTheme varchar(100),
+    StaticButtonClick int default 0,
+    StaticButtonJumpUrl varchar(500),
+    FilterType int default 0,
+    FilterTableId int default 0,
+    FilterTableFldIds varchar(500),
+    CreateTime timestamp,
+    ChartType int default 0,
+    ChartStyle int default 0,
+    ChartColor varchar(200),
+    ChartSize varchar(50),
+    ChartFontColor varchar(50),
+    Margin varchar(100)
+);
+
+create table if not exists ES_BILinkage (
+    CId int,
+    DesCId int,
+    Auto boolean not null default false,
+    DesRelationPath int
+);
+
+create table if not exists ES_BIWaterMark (
+    F_Id serial primary key,
+    F_AppId int,
+    F_AppName varchar(100),
+    F_WaterMarkContent varchar(500),
+    F_Enable boolean not null default false,
+    F_LastModifyTime timestamp,
+    F_LastModifyUserId int,
+    F_CreateTime timestamp
+);
