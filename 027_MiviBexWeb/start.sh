@@ -1,6 +1,7 @@
 #!/bin/sh
 # Starts MiviBex.Web (build it first): Mono's ASP.NET host fastcgi-mono-server4 on 127.0.0.1:<fcgi port>
 # behind nginx on 127.0.0.1:<http port> (Debian's xsp4 does not start on this Mono).
+# The native stand-ins in bin (libkernel32.so) are found through LD_LIBRARY_PATH: ASP.NET runs shadow copies of the dlls.
 #   027_MiviBexWeb/start.sh [http port, default 8090] [fcgi port, default 9090]   -> prints the two pids
 #   027_MiviBexWeb/start.sh stop [http port]
 # SITE=<folder> hosts a copy of the site (Web.config, Global.asax, Views, bin) instead of 027_MiviBexWeb/src.
@@ -33,7 +34,7 @@ http {
   }
 }
 CONF
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/:$SITE /socket=tcp:127.0.0.1:$FCGI > $RUN/fastcgi.log 2>&1 &
+LD_LIBRARY_PATH=$SITE/bin MONO_IOMAP=all fastcgi-mono-server4 /applications=/:$SITE /socket=tcp:127.0.0.1:$FCGI > $RUN/fastcgi.log 2>&1 &
 echo $! > $RUN/pids
 nginx -c $RUN/nginx.conf > $RUN/nginx.log 2>&1 &
 echo $! >> $RUN/pids

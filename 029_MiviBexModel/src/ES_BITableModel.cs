@@ -121,6 +121,11 @@ namespace MiviBex.Model
         /// 创建者UserName
         /// </summary>
         public string CreateUser { get; set; }
+        // The columns ES_BITableDAL writes beside the creator: the kind of data table, the last editor.
+        public int TabDtType { get; set; }
+        public int ModUserId { get; set; }
+        public string ModUser { get; set; }
+        public DateTime ModTime { get; set; }
 
         /// <summary>
         /// 报表字段列表

@@ -260,7 +260,7 @@ namespace MiviBex.DAL
 			[updUid],
 			[updUname],
 			[updTime]
-FROM   [ES_DataTable] ");
+FROM   [ES_DataTable] where 1=1 ");
 
             // A null model adds no filter and selects the whole table.
             if (model != null)

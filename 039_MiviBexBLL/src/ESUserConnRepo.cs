@@ -1,3 +1,5 @@
+using System;
+using System.IO;
 using CLDBCommon;
 using CommonLib;
 using ES_Pub_Functions;
@@ -14,7 +16,9 @@ namespace MiviBex.BLL
     {
         public bool GetInitConn(CESTypeConnApplyInfo a, ref CESTypeConnRet rt, ref CESTypeConnState s)
         {
-            s = DBHelper.GetConnBeforeLogin(a.server, a.port, a.db);
+            // server.ini stands beside the assemblies: in a web site's bin.
+            string bin = AppDomain.CurrentDomain.RelativeSearchPath ?? AppDomain.CurrentDomain.BaseDirectory;
+            s = DBHelper.GetConnBeforeLogin(a.server, a.port, a.db, Path.Combine(bin, "server.ini"));
             string serverIniInfo = string.Join("||~||", s.dbServer, s.dbPort, (int)s.dbmsType, s.uid, s.pwd, "ESSystem", s.dbServer, (int)s.dbDriverType);
             string sesId, sesInfo, delSessions;
             bool ok = LoginOnServer(JsonConvert.SerializeObject(a), a.ipAddr, a.hostname, serverIniInfo, out sesId, out sesInfo, out delSessions);

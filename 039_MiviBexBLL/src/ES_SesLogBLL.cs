@@ -288,6 +288,20 @@ namespace MiviBex.BLL
         /// <returns>连接成功返回空字符，失败则返回错误信息</returns>
         public static string TestConnect(CLDBCommon.DBMSTypes dbmsType, string server = "", int port = 0, string uid = "", string pwd = "", string driver = "")
         {
+            // The PostgreSQL family is tried on ESMasterDB, the database DBFactory connects to.
+            if (dbmsType == CLDBCommon.DBMSTypes.PostgreSQL && !string.IsNullOrWhiteSpace(server))
+            {
+                try
+                {
+                    using (var conn = new Kdbndp.KdbndpConnection(string.Format("Server={0};Port={1};Database=esmasterdb;User ID={2};Password={3}", server, port, uid, pwd)))
+                        conn.Open();
+                    return "";
+                }
+                catch (Exception ex)
+                {
+                    return ex.Message;
+                }
+            }
             // Empty arguments make the DAL read the connection settings from configuration.
             return ES_SesLogDAL.TestConnect(server, uid, pwd);
         }

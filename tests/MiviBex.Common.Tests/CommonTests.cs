@@ -27,9 +27,9 @@ namespace MiviBex.Common.Tests
         [Fact]
         public void EachApplicationDatabaseIsASchemaOfItsOwnOnPostgreSQL()
         {
-            try { Admin("postgres", "create database \"ESMasterDB\""); } catch (PostgresException) { }
+            try { Admin("postgres", "create database ESMasterDB"); } catch (PostgresException) { }
             string a = "mivibex_common_a" + Guid.NewGuid().ToString("N").Substring(0, 6), b = a.Replace("_a", "_b");
-            Admin("ESMasterDB", string.Format("create schema {0}; create table {0}.Rec(Id serial, Name varchar(20)); create schema {1}; create table {1}.Rec(Id serial, Name varchar(20));", a, b));
+            Admin("esmasterdb", string.Format("create schema {0}; create table {0}.Rec(Id serial, Name varchar(20)); create schema {1}; create table {1}.Rec(Id serial, Name varchar(20));", a, b));
             try
             {
                 DBWrapper.Execute("insert into Rec(Name) values (@Name)", a, new { Name = "x" });
@@ -40,7 +40,7 @@ namespace MiviBex.Common.Tests
             }
             finally
             {
-                Admin("ESMasterDB", string.Format("drop schema {0} cascade; drop schema {1} cascade;", a, b));
+                Admin("esmasterdb", string.Format("drop schema {0} cascade; drop schema {1} cascade;", a, b));
             }
         }
     }

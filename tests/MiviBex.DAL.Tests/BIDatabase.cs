@@ -26,7 +26,7 @@ namespace MiviBex.DAL.Tests
             using (var conn = new NpgsqlConnection(ConnStr("postgres")))
             {
                 conn.Open();
-                try { new NpgsqlCommand("create database \"ESMasterDB\"", conn).ExecuteNonQuery(); }
+                try { new NpgsqlCommand("create database ESMasterDB", conn).ExecuteNonQuery(); }
                 catch (PostgresException) { }
             }
             string script = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "MiviBex.PostgreSQL.sql"));
@@ -35,7 +35,7 @@ namespace MiviBex.DAL.Tests
 
         public void Exec(string sql)
         {
-            using (var conn = new NpgsqlConnection(ConnStr("ESMasterDB")))
+            using (var conn = new NpgsqlConnection(ConnStr("esmasterdb")))
             {
                 conn.Open();
                 new NpgsqlCommand("set search_path to " + DbName + ";" + sql, conn).ExecuteNonQuery();

@@ -35,14 +35,16 @@ namespace MiviBex.Web.Tests
             if (server.ExecQuery("select 1 from pg_database where datname = 'esmasterdb'").rowCount == 0)
                 Exec(server, "create database ESMasterDB");
             IDBM20 idbm = IDBMFactory.CreateIDBM(DBMSTypes.dmOpenGauss, Sys);
-            Create(idbm, "ESSystem", "ESSystem.ini");
+            if (Sql("select to_regclass('essystem.es_application')::text") is DBNull)
+                Create(idbm, "ESSystem", "ESSystem.ini");
             Create(idbm, AppDb, "ESApp.ini");
+            Sql("delete from ESSystem.ES_Application where AppId = " + AppId);
             Sql("insert into ESSystem.ES_Application (Db, AppId, AppName, CreTime) values ('" + AppDb + "', " + AppId + ", 'BI', localtimestamp)");
             Sql("set search_path to " + AppDb + ";" + File.ReadAllText(Path.Combine(Root, "035_MiviBexDAL", "src", "Sql", "MiviBex.PostgreSQL.sql")));
 
             Site = Path.Combine(Path.GetTempPath(), "mivibex-site-" + Guid.NewGuid().ToString("N").Substring(0, 8));
             string src = Path.Combine(Root, "027_MiviBexWeb", "src");
-            foreach (string f in new[] { "Global.asax", "Web.config" }) Copy(Path.Combine(src, f), Path.Combine(Site, f));
+            foreach (string f in new[] { "Global.asax", "Web.config", "AppSettings.config", "log4net.config" }) Copy(Path.Combine(src, f), Path.Combine(Site, f));
             foreach (string d in new[] { "Views", "bin" })
                 foreach (string f in Directory.GetFiles(Path.Combine(src, d), "*", SearchOption.AllDirectories))
                     Copy(f, Path.Combine(Site, d, f.Substring(Path.Combine(src, d).Length + 1)));

@@ -1,11 +1,19 @@
+using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Http;
+using ES_Pub_Functions;
+using MiviBex.Model;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace MiviBex.Web.Tests
 {
+    /// <summary>One test a job, each through the site's own controllers as a browser reaches them.</summary>
     [Collection("BI site")]
     public class WebTests
     {
@@ -23,6 +31,31 @@ namespace MiviBex.Web.Tests
             return new FormUrlEncodedContent(d);
         }
 
+        static string Post(HttpClient c, string url, params string[] kv)
+        {
+            return c.PostAsync(url, Form(kv)).Result.Content.ReadAsStringAsync().Result;
+        }
+
+        /// <summary>
+        /// A client behind the login, which the licence check refuses here: the session file that a login
+        /// leaves for its ASP.NET session (~/UpFiles/Temp/user_&lt;session id&gt;) is written by the test.
+        /// </summary>
+        HttpClient LoggedIn()
+        {
+            var cookies = new CookieContainer();
+            var c = site.Client(cookies);
+            c.GetAsync("api/VCode/GetVCode").Wait();
+            string sid = cookies.GetCookies(c.BaseAddress)["ASP.NET_SessionId"].Value;
+            var m = new ES_SesLogModel { AuthTokenExpire = DateTime.Now.AddHours(1) };
+            m.AppId = BISite.AppId;
+            m.UserId = 1;
+            m.UserName = "admin";
+            string dir = Path.Combine(site.Site, "UpFiles", "Temp");
+            Directory.CreateDirectory(dir);
+            File.WriteAllText(Path.Combine(dir, "user_" + sid), JsonConvert.SerializeObject(m));
+            return c;
+        }
+
         [Fact]
         public void CaptchaIsAnImage()
         {
@@ -32,6 +65,63 @@ namespace MiviBex.Web.Tests
                 Assert.Equal("image/jpeg", r.Content.Headers.ContentType.MediaType);
                 using (var img = Image.FromStream(r.Content.ReadAsStreamAsync().Result))
                     Assert.True(img.Width > 0);
+            }
+        }
+
+        [Fact]
+        public void LoginIsRefusedByTheLicenceCheck()
+        {
+            using (var c = site.Client())
+            {
+                var ret = JObject.Parse(Post(c, "api/Account/Login", "db", BISite.AppDb, "loginName", "admin", "pwd", "x"));
+                string serverVersion;
+                var check = new CoESDBWrapperLib_x64.cESDBWrapperRegClass();
+                check.RegVerLogin("", BISite.AppDb, "", out serverVersion);
+                Assert.Equal(134, (int)ret["status"]);
+                Assert.Contains(check.errDescription, (string)ret["msg"]);
+            }
+        }
+
+        [Fact]
+        public void SharedBoardOpensByItsLink()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_BIDashBoard (ObjId, BoardName, SharePublish) values (7001, 'Sales', 1), (7002, 'Costs', 0);" +
+                "insert into ES_BIComponent (CId, ObjId, Title, ChartType) values (70011, 7001, 'Revenue', 4)");
+            using (var c = site.Client())
+            {
+                string page = c.GetStringAsync("Home/Share?key=" + Uri.EscapeDataString(DBHelper.EncryptSM4("boardId=7001&appId=" + BISite.AppId))).Result;
+                Assert.Contains("Sales", page);
+                Assert.Contains("Revenue", page);
+                page = c.GetStringAsync("Home/Share?key=" + Uri.EscapeDataString(DBHelper.EncryptSM4("boardId=7002&appId=" + BISite.AppId))).Result;
+                Assert.DoesNotContain("Costs", page);
+            }
+        }
+
+        [Fact]
+        public void SettingOfTheSiteIsSaved()
+        {
+            using (var c = LoggedIn())
+            {
+                Assert.Equal("true", Post(c, "api/Manage/UpdateSetting", "Title", "Board room", "FontColor", "#123456", "FontSize", "16px"));
+                string saved = File.ReadAllText(Path.Combine(site.Site, "App_Data", "BISetting.xml"));
+                Assert.Contains("Board room", saved);
+                Assert.Contains("#123456", saved);
+            }
+        }
+
+        [Fact]
+        public void SetupSavesTheSettingsAndInitBISyncsTheObjects()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_TmpClass (ClassId, SuperId, ClassName) values (71, 0, 'Sales');" +
+                "insert into ES_BO (ObjId, ObjName, ObjType, ClassId) values (7101, 'Orders', 1, 71);" +
+                "insert into ES_DataTable (DtId, DsId, DtName, State, IsView) values (7102, 0, 'T_Order', 1, 0);" +
+                "insert into ES_DataField (FldId, DtId, FldName, FldNo, BaseType) values (7103, 7102, 'Amount', 1, 1)");
+            using (var c = site.Client())
+            {
+                Assert.Equal("true", Post(c, "api/Setup/Index", "SetDB", "1", "DBProduct", "12", "DBServer", "127.0.0.1", "DBPort", "5432", "DBUser", "postgres", "DBUserPwd", "postgres", "Server", "127.0.0.1", "Port", "7777", "PageSize", "20"));
+                Assert.Contains("key=\"PageSize\" value=\"20\"", File.ReadAllText(Path.Combine(site.Site, "AppSettings.config")));
+                Assert.Equal("true", Post(c, "api/Setup/InitBI"));
+                Assert.Equal("Orders", site.Sql("select TableName from " + BISite.AppDb + ".ES_BITable where ObjId = 7101"));
             }
         }
     }

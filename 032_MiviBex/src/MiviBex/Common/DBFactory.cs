@@ -52,11 +52,12 @@ namespace MiviBex.Common
             // for postgreSQL
             else if (DBMSType == DBMSTypes.PostgreSQL)
             {
-                // The database name is fixed at ESMasterDB here. The target schema is chosen per
-                // command by DBWrapper.TransSql.
+                // The database name is fixed at ESMasterDB here, which PostgreSQL folds to lower case
+                // when the database tools create it. The target schema is chosen per command by
+                // DBWrapper.TransSql.
                 QZConnStr = string.Format("Server={0};Database={1};User ID={2};Password={3};Port={4}",
                 ConfigHelper.GetValue("DBServer"),
-                "ESMasterDB",
+                "ESMasterDB".ToLower(),
                 ConfigHelper.GetValue("DBUser"),
                 EncryptHelper.DecryptMessage(ConfigHelper.GetValue("DBUserPwd")),
                 ConfigHelper.GetValue("DBPort")

@@ -458,8 +458,8 @@ namespace MiviBex.Common
                 }
 
                 // Single quotes are doubled so the name stays inside the literal, e.g. O'X becomes
-                // 'O''X'.
-                conn.Execute(string.Format("set schema '{0}';", dbName.Replace("'", "''")));
+                // 'O''X'; the name is the schema's as created, folded to lower case.
+                conn.Execute(string.Format("set schema '{0}';", dbName.ToLower().Replace("'", "''")));
             }
             else if (DBMSType == DBMSTypes.MariaDB)
             {
