@@ -24,7 +24,7 @@ namespace MiviBex.Web.Tests
         public const int AppId = 902;
         public const int Port = 8097;
         public readonly string Root, Site;
-        public readonly CESTypeConnState Sys;
+        public readonly CESTypeConnState Sys, App;
 
         public BISite()
         {
@@ -40,6 +40,9 @@ namespace MiviBex.Web.Tests
             Create(idbm, AppDb, "ESApp.ini");
             Sql("delete from ESSystem.ES_Application where AppId = " + AppId);
             Sql("insert into ESSystem.ES_Application (Db, AppId, AppName, CreTime) values ('" + AppDb + "', " + AppId + ", 'BI', localtimestamp)");
+            App = DBHelper.GetConnBeforeLogin("127.0.0.1", 7777, AppDb, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini"));
+            App.loginInfo.userId = 1;
+            App.loginInfo.appId = AppId;
             Sql("set search_path to " + AppDb + ";" + File.ReadAllText(Path.Combine(Root, "035_MiviBexDAL", "src", "Sql", "MiviBex.PostgreSQL.sql")));
 
             Site = Path.Combine(Path.GetTempPath(), "mivibex-site-" + Guid.NewGuid().ToString("N").Substring(0, 8));
@@ -116,7 +119,7 @@ namespace MiviBex.Web.Tests
         public void Dispose()
         {
             Start("stop " + Port);
-            Directory.Delete(Site, true);
+            if (Environment.GetEnvironmentVariable("KEEPSITE") == null) Directory.Delete(Site, true);
         }
     }
 

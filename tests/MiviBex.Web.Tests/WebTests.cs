@@ -6,6 +6,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using ES_Pub_Functions;
+using ESBasic.BO;
 using MiviBex.Model;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -37,23 +38,37 @@ namespace MiviBex.Web.Tests
         }
 
         /// <summary>
-        /// A client behind the login, which the licence check refuses here: the session file that a login
-        /// leaves for its ASP.NET session (~/UpFiles/Temp/user_&lt;session id&gt;) is written by the test.
+        /// A client behind the login, which the licence check refuses here: the test opens the user's ES
+        /// session (ESSessionRepo.BeginOne) and writes the session file that a login leaves for its ASP.NET
+        /// session (~/UpFiles/Temp/user_&lt;session id&gt;).
         /// </summary>
-        HttpClient LoggedIn()
+        HttpClient LoggedIn(out string esSesId)
         {
             var cookies = new CookieContainer();
             var c = site.Client(cookies);
             c.GetAsync("api/VCode/GetVCode").Wait();
             string sid = cookies.GetCookies(c.BaseAddress)["ASP.NET_SessionId"].Value;
-            var m = new ES_SesLogModel { AuthTokenExpire = DateTime.Now.AddHours(1) };
+            var m = new ES_SesLogModel { AuthTokenExpire = DateTime.Now.AddHours(1), Conn = site.App };
             m.AppId = BISite.AppId;
             m.UserId = 1;
             m.UserName = "admin";
+            m.Db = BISite.AppDb;
+            var sessions = new ESSessionRepo();
+            sessions.Connect(site.App, "ESSystem");
+            esSesId = sessions.BeginOne(m);
+            var conn = m.Conn;
+            conn.loginInfo.sesId = esSesId;
+            m.Conn = conn;
             string dir = Path.Combine(site.Site, "UpFiles", "Temp");
             Directory.CreateDirectory(dir);
             File.WriteAllText(Path.Combine(dir, "user_" + sid), JsonConvert.SerializeObject(m));
             return c;
+        }
+
+        HttpClient LoggedIn()
+        {
+            string esSesId;
+            return LoggedIn(out esSesId);
         }
 
         [Fact]
@@ -122,6 +137,32 @@ namespace MiviBex.Web.Tests
                 Assert.Contains("key=\"PageSize\" value=\"20\"", File.ReadAllText(Path.Combine(site.Site, "AppSettings.config")));
                 Assert.Equal("true", Post(c, "api/Setup/InitBI"));
                 Assert.Equal("Orders", site.Sql("select TableName from " + BISite.AppDb + ".ES_BITable where ObjId = 7101"));
+            }
+        }
+
+        [Fact]
+        public void ThemeIsSavedAndApplied()
+        {
+            using (var c = LoggedIn())
+            {
+                Assert.Equal("true", Post(c, "api/Manage/SaveTheme", "ThemeName", "Dusk", "TopStyle", "dark", "ComponentBorderWidth", "2"));
+                var id = site.Sql("select ThemeId from " + BISite.AppDb + ".ES_BITheme where ThemeName = 'Dusk'");
+                Assert.Equal("true", Post(c, "api/Manage/ApplyTheme", "themeId", id.ToString()));
+                Assert.Equal("Dusk", site.Sql("select ThemeName from " + BISite.AppDb + ".ES_BITheme where IsDefault = 1"));
+            }
+        }
+
+        [Fact]
+        public void LogOffEndsTheLogin()
+        {
+            string esSesId;
+            using (var c = LoggedIn(out esSesId))
+            {
+                Assert.Equal("true", Post(c, "api/Manage/ApplyTheme", "themeId", "0"));
+                Assert.Equal(1L, site.Sql("select count(*) from ESSystem.ES_SesLog where SesId = " + esSesId));
+                c.GetAsync("Account/LogOff").Wait();
+                Assert.Equal(107, (int)JObject.Parse(Post(c, "api/Manage/ApplyTheme", "themeId", "0"))["status"]);
+                Assert.Equal(0L, site.Sql("select count(*) from ESSystem.ES_SesLog where SesId = " + esSesId));
             }
         }
     }
