@@ -23,7 +23,7 @@ namespace MiviBex.DAL
             strSql.Append("(ClassId,DtId,TableName,BuiltIn,ObjId,TabDtType,DBType,CreateUserId,CreateUser,CreateTime,ModUserId,ModUser,ModTime)");
             strSql.Append(" values ");
             strSql.Append("(@ClassId,@DtId,@TableName,@BuiltIn,@ObjId,@TabDtType,@DBType,@CreateUserId,@CreateUser,@CreateTime,@ModUserId,@ModUser,@ModTime);");
-            strSql.Append("select @TableId=SCOPE_IDENTITY()");
+            strSql.Append("select SCOPE_IDENTITY()");
 
             try
             {

@@ -23,7 +23,7 @@ namespace MiviBex.DAL
             strSql.Append("(TableId,FldId,Rename,CalFormula,SumMode,OrderNum,GeoType,SrcTableFldId,SrcReNodeId)");
             strSql.Append(" values ");
             strSql.Append("(@TableId,@FldId,@Rename,@CalFormula,@SumMode,@OrderNum,@GeoType,@SrcTableFldId,@SrcReNodeId);");
-            strSql.Append("select @TableFldId=SCOPE_IDENTITY()");
+            strSql.Append("select SCOPE_IDENTITY()");
 
             try
             {

@@ -5,8 +5,9 @@ using MiviBex.Model;
 namespace MiviBex.BLL
 {
     /// <summary>
-    /// 数据表设计权限 (ES_DtDesignAcl): a user's query, design and analysis rights on a BI table.
-    /// An administrator has them all.
+    /// 数据表设计权限 (ES_DtDesignAcl): a user's rights on a BI table, as ES_DtDesignAclDAL stores
+    /// them: query (Qry), which analysis needs, and rewrite (Rewrite), which design needs. An
+    /// administrator has them all.
     /// </summary>
     public partial class ES_DtDesignAclBLL
     {
@@ -20,14 +21,14 @@ namespace MiviBex.BLL
         {
             if (IsAdmin(user)) return true;
             var acl = Get(new ES_DtDesignAclModel { UserId = user.UserId, TableId = tableId });
-            return acl != null && acl.Analysis == 1;
+            return acl != null && acl.Qry == 1;
         }
 
         public static bool AclOfDgn(int tableId, ES_SesLogModel user)
         {
             if (IsAdmin(user)) return true;
             var acl = Get(new ES_DtDesignAclModel { UserId = user.UserId, TableId = tableId });
-            return acl != null && acl.Dgn == 1;
+            return acl != null && acl.Rewrite == 1;
         }
 
         public static int Add(ES_DtDesignAclModel model)

@@ -165,5 +165,23 @@ namespace MiviBex.Web.Tests
                 Assert.Equal(0L, site.Sql("select count(*) from ESSystem.ES_SesLog where SesId = " + esSesId));
             }
         }
+
+        [Fact]
+        public void BITableIsCreatedWithItsCreatorsRights()
+        {
+            using (var c = LoggedIn())
+            {
+                int id = (int)JObject.Parse(Post(c, "api/PrePare/CreateBITable", "ClassId", "0"))["data"]["tableId"];
+                try
+                {
+                    Assert.Equal(1L, site.Sql("select count(*) from " + BISite.AppDb + ".ES_BITable where TableId = " + id));
+                    Assert.Equal(1L, site.Sql("select count(*) from " + BISite.AppDb + ".ES_DtDesignAcl where UserId = 1 and TableId = " + id + " and Qry = 1"));
+                }
+                finally
+                {
+                    site.Sql("delete from " + BISite.AppDb + ".ES_BITable where TableId = " + id);
+                }
+            }
+        }
     }
 }
