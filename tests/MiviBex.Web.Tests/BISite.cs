@@ -119,7 +119,7 @@ namespace MiviBex.Web.Tests
         public void Dispose()
         {
             Start("stop " + Port);
-            Directory.Delete(Site, true);
+            if (Environment.GetEnvironmentVariable("KEEPSITE") == null) Directory.Delete(Site, true);
         }
     }
 

@@ -141,10 +141,12 @@ namespace MiviBex.Web.Tests
         }
 
         [Fact]
-        public void ThemeIsSavedAndApplied()
+        public void FolderAndThemeAreSavedAndApplied()
         {
             using (var c = LoggedIn())
             {
+                int folder = (int)JObject.Parse(Post(c, "api/Manage/Folder", "ClassName", "Finance", "PId", "0"))["data"]["id"];
+                Assert.Equal("Finance", site.Sql("select ClassName from " + BISite.AppDb + ".ES_TmpClass where ClassId = " + folder));
                 Assert.Equal("true", Post(c, "api/Manage/SaveTheme", "ThemeName", "Dusk", "TopStyle", "dark", "ComponentBorderWidth", "2"));
                 var id = site.Sql("select ThemeId from " + BISite.AppDb + ".ES_BITheme where ThemeName = 'Dusk'");
                 Assert.Equal("true", Post(c, "api/Manage/ApplyTheme", "themeId", id.ToString()));

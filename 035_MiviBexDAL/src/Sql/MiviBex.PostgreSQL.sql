@@ -192,3 +192,11 @@ select UserId, UserLogin as Account, case when coalesce(AccState, 0) = 0 then 1 
 from ES_User;
 create or replace view ESUserRole as select UserId, RoleId from ES_UserRole;
 exception when undefined_table then null; end $$;
+
+-- ES_SysIdDAL draws ids with "select GetSysId(idName, n)": the first of n new ids of a counter, as
+-- the application's GetNewId gives it.
+do $$ begin
+create or replace function GetSysId(p_idName int, p_n int) returns int as 'select newId from GetNewId(p_idName, p_n)' language sql;
+exception when undefined_function then null; end $$;
+-- ES_TmpClassDAL counts a folder's entries by their object id.
+do $$ begin alter table ES_TmpClass add column if not exists ObjId int; exception when undefined_table then null; end $$;
