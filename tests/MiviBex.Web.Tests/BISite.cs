@@ -113,13 +113,14 @@ namespace MiviBex.Web.Tests
             c.BaseAddress = new Uri("http://127.0.0.1:" + Port + "/");
             c.Timeout = TimeSpan.FromMinutes(3);
             c.DefaultRequestHeaders.Referrer = c.BaseAddress;
+            c.DefaultRequestHeaders.UserAgent.ParseAdd("Mozilla/4.0 (compatible; MSIE 8.0; Windows NT 6.1)");
             return c;
         }
 
         public void Dispose()
         {
             Start("stop " + Port);
-            if (Environment.GetEnvironmentVariable("KEEPSITE") == null) Directory.Delete(Site, true);
+            Directory.Delete(Site, true);
         }
     }
 

@@ -185,5 +185,19 @@ namespace MiviBex.Web.Tests
                 }
             }
         }
+
+        [Fact]
+        public void BoardsAreListedUnderTheirFoldersAndOpened()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_TmpClass (ClassId, SuperId, ClassName) values (7201, 0, 'Board room');" +
+                "insert into ES_BIDashBoard (ObjId, BoardName, ClassId, Status, OnlinePublish) values (7202, 'Weekly', 7201, 1, 1)");
+            using (var c = LoggedIn())
+            {
+                string page = c.GetStringAsync("Analysis/Index").Result;
+                Assert.Contains("Board room", page);
+                Assert.Contains("Weekly", page);
+                Assert.Contains("value=\"Weekly\"", c.GetStringAsync("Analysis/GetBoard?objId=7202").Result);
+            }
+        }
     }
 }
