@@ -13,6 +13,7 @@ namespace CoESDBWrapperLib_x64
         bool D6D7BD26(out int year, out int month, out int day);
         bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture);
         bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh);
+        bool A1F34FD();
     }
 
     public class cESDBWrapperRegClass : cESDBWrapperReg
@@ -60,6 +61,13 @@ namespace CoESDBWrapperLib_x64
         public bool D6D7BD26(out int year, out int month, out int day)
         {
             year = month = day = 0;
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The licence check before a new application database is initialised: refuses.</summary>
+        public bool A1F34FD()
+        {
             Refuse();
             return false;
         }

@@ -3,7 +3,6 @@ using System.IO;
 using System.ServiceProcess;
 using System.Threading;
 using System.Windows.Forms;
-using Hub;
 using ESBasic;
 
 namespace ESCreateDB
@@ -108,6 +107,11 @@ namespace ESCreateDB
                     // File.Create returns an open stream, so it is closed at once to release the
                     // handle before the file is used later.
                     File.Create(curPath + "\\server.ini").Close();
+                }
+                else if (transType == 0)
+                {
+                    // 新建前，清除已经存在的环境 (the old databases of this server.ini)
+                    new frmSys_DropDB().ShowDialog();
                 }
 
                 m_fSelectDB = new frmSys_SelectDB();

@@ -613,11 +613,6 @@ create table if not exists ES_DataTable (
     IfReadOnly int,
     IfCanMap int,
     BuiltIn int,
-    kk varchar,
-    rn int,
-    mark int,
-    rn0 int,
-    cn int,
     RefNameBak varchar(2500),
     primary key (DtId)
 )
@@ -1229,6 +1224,8 @@ create table if not exists ES_MbPage (
 ;
 create table if not exists ES_MbQry (
     QryId int,
+    IndexSpec varchar,
+    IndexDesc varchar,
     primary key (QryId)
 )
 ;
@@ -3510,6 +3507,16 @@ from ES_MapNode a
 create or replace view ES_v_MbFunc as
 select a.*, cast(null as varchar) as LinkName, cast(null as int) as ClassId, cast(null as varchar) as ClassName, cast(null as varchar) as Path, cast(null as varchar) as LinkUserName, cast(null as int) as QryOnly
 from ES_MbFunc a
+;
+-- ES_v_MbFuncUser: a user's mobile functions, those whose template (LinkType 0) the user may read or fill, by a right
+-- of the user or of one of the user's roles (ES_Acl).
+create or replace view ES_v_MbFuncUser as
+select distinct f.*, coalesce(ur.UserId, a.UserId) as UserId
+from ES_v_MbFunc f
+join ES_Tmp t on t.RtId = f.LinkId
+join ES_Acl a on a.ObjId = t.ObjId and (a.R = 1 or a.C = 1)
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+where f.LinkType = 0
 ;
 -- ES_v_MbKpi: the code names no source for IconProp; NULL here.
 create or replace view ES_v_MbKpi as
