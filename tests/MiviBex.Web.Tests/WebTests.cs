@@ -141,10 +141,14 @@ namespace MiviBex.Web.Tests
         }
 
         [Fact]
-        public void FolderAndThemeAreSavedAndApplied()
+        public void FoldersDataSourcesAndThemesAreKept()
         {
             using (var c = LoggedIn())
             {
+                string ds = JsonConvert.SerializeObject(new ES_DataSourceModel { DsName = "Warehouse", DsType = 1, DbmsType = 12, DataSrc = "127.0.0.1", Port = 5432, UId = "postgres", Pwd = "postgres", Db = "esmasterdb" });
+                var ret = JObject.Parse(Post(c, "api/Manage/DSource", "dataSource", ds));
+                Assert.True((int)ret["status"] == 200, ret.ToString());
+                Assert.Equal("Warehouse", site.Sql("select DsName from " + BISite.AppDb + ".ES_DataSource where DsId = " + ret["data"]["id"]));
                 int folder = (int)JObject.Parse(Post(c, "api/Manage/Folder", "ClassName", "Finance", "PId", "0"))["data"]["id"];
                 Assert.Equal("Finance", site.Sql("select ClassName from " + BISite.AppDb + ".ES_TmpClass where ClassId = " + folder));
                 Assert.Equal("true", Post(c, "api/Manage/SaveTheme", "ThemeName", "Dusk", "TopStyle", "dark", "ComponentBorderWidth", "2"));
