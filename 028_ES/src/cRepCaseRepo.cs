@@ -339,4 +339,18 @@ public class cRepCaseRepo : BOSet
         for (int i = 0; i < MainTable.RecordNum; i++) r[MainTable.GetFldText("RcId", i)] = MainTable.GetFldText("RcDesc", i);
         return r;
     }
+
+    /// <summary>Case id (Nos) and description (CaseName) of each case a comma list of case links names.</summary>
+    public IESRecordset GetCaseLinkByLinkNos(string linkNos)
+    {
+        cESParams pars = new cESParams();
+        List<string> marks = new List<string>();
+        foreach (string no in (linkNos ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+        {
+            pars.SetText(marks.Count, "p" + marks.Count, no);
+            marks.Add("?");
+        }
+        if (marks.Count == 0) marks.Add("null");
+        return m_oDba.ExecQuery("select RcId as Nos, RcDesc as CaseName from ES_RepCase where RcId in (" + string.Join(",", marks) + ")", pars);
+    }
 }

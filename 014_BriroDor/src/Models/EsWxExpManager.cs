@@ -304,7 +304,7 @@ namespace BriroDor.Models
             Enum_ExpDataType m = dataType;
             switch (m)
             {
-                case Enum_ExpDataType.eDataType_INT32: // '数字型
+                case Enum_ExpDataType.esDTypeNum: // '数字型
                     {
                         // Aggregate names extend the field path, so "Orders.Qty" gains
                         // "Orders.Qty.Sum", "Orders.Qty.MAX" and so on.
@@ -315,7 +315,7 @@ namespace BriroDor.Models
                         Add_Item(fieldElem, "" + fieldPath + ".KXMYF.CNT");
                         break;
                     }
-                case Enum_ExpDataType.eDataType_DATETIME: // '日期型
+                case Enum_ExpDataType.esDTypeDate: // '日期型
                     {
                         break;
                     }

@@ -4,6 +4,7 @@ using System.Linq;
 using System.Data.SqlClient;
 using Dapper;
 using System.Data;
+using System.Data.Common;
 using CLDBCommon;
 
 using BriroDor.Public;
@@ -23,8 +24,8 @@ namespace BriroDor.Models
             this.FkTableName = "esWx.es_WxQryFld";
 
             this.FkFldName = "WxQryId";
-            this.MainFldNameForUpdateId = "Id";
-            this.FkFldNameForUpdateId = "WxQryId";
+            this.MainFldNameForUpdateId = "QryName";
+            this.FkFldNameForUpdateId = "WxQryName";
             this.FkFldNames = "WxQryId,WxQryName,FldName,RealName,OrdNum,IsHidden,OrdType,BaseType,ColWidth,InWrModel,Remark,IsFilter";
 
             this.DeleteSubBeforeUpdate = true;
@@ -141,7 +142,7 @@ namespace BriroDor.Models
             Dictionary<string, string> caseNames = new Dictionary<string, string>();
             foreach (var item in wxQry.FldList)
             {
-                if (item.BaseType == (int)CESEnum_BaseType.arch)
+                if (item.BaseType == (int)CESEnum_BaseType.esBaseTypeLink)
                 {
                     colNamesNeedTr.Add(item.FldName);
                 }
@@ -189,7 +190,9 @@ namespace BriroDor.Models
         private DataTable GetRecByPage(string strSql, int pageSize, ref int pageNo, ref int pageCount, ref int totalCount)
         {
             DataTable result = new DataTable();
-            SqlConnection sqlConn = new SqlConnection(GetConnString());
+            DbProviderFactory factory = DbProviderFactories.GetFactory(EsDbHelper.connProviderName);
+            DbConnection sqlConn = factory.CreateConnection();
+            sqlConn.ConnectionString = GetConnString();
             try
             {
                 sqlConn.Open();
@@ -208,8 +211,10 @@ namespace BriroDor.Models
                     return null;
                 }
 
-                SqlCommand cmd = new SqlCommand(trueSql, sqlConn);
-                SqlDataAdapter da = new SqlDataAdapter(cmd);
+                DbCommand cmd = sqlConn.CreateCommand();
+                cmd.CommandText = trueSql;
+                DbDataAdapter da = factory.CreateDataAdapter();
+                da.SelectCommand = cmd;
                 da.Fill(result);
                 sqlConn.Close();
                 da.Dispose();
@@ -225,7 +230,7 @@ namespace BriroDor.Models
             }
             return result;
         }
-        private string GetSqlWType1(string strSql, SqlConnection sqlConn, int intPageSize, ref int intPageNo,
+        private string GetSqlWType1(string strSql, DbConnection sqlConn, int intPageSize, ref int intPageNo,
             ref int intPageCount, ref int intRecordCount)
         {
             int intPartBeginRowNo = -1;       // 部分的开始行号        
@@ -272,7 +277,8 @@ namespace BriroDor.Models
             string strPart1 = strRealSqlPart.Substring(0, intPartBeginRowNo);
             string strPart2 = strRealSqlPart.Substring(intPartBeginRowNo);
             string strResult = "SELECT COUNT(*) FROM (" + strRealSqlPart + ") AS tempTable";
-            SqlCommand cmd = new SqlCommand(strResult, sqlConn);
+            DbCommand cmd = sqlConn.CreateCommand();
+            cmd.CommandText = strResult;
             intRecordCount = (int)cmd.ExecuteScalar();
             if (intRecordCount == 0)
             {
@@ -441,7 +447,7 @@ namespace BriroDor.Models
             if (Str_ != "")
             {
                 Str_ = "(" + Str_ + ")";
-                Str_ = SqlHelper.MakeSql(Str_, Pars, CESEnum_DBMSType.MSSQL);
+                Str_ = SqlHelper.MakeSql(Str_, Pars, DBMSTypes.SqlServer);
             }
 
             return Str_;
@@ -467,7 +473,7 @@ namespace BriroDor.Models
             cRuleQry srchRule = new cRuleQry();
             srchRule.RuleId = item.QryName;
             srchRule.RuleName = item.QryName;
-            srchRule.RuleType = Enum_RuleType.Qry;
+            srchRule.RuleType = Enum_RuleType.eRuleQry;
             srchRule.FilterCond = item.Filter;
 
             srchRule.Dts = item.DtName;
@@ -481,7 +487,7 @@ namespace BriroDor.Models
                 i += 1;
                 FM.Add(i, fld.FldName,
                     item.DtName + "." + fld.FldName,
-                    Enum_RuleFillOp.None, (CESEnum_OrdType)fld.OrdType, i, false, CESEnum_BaseType.str, 0);
+                    Enum_RuleFillOp.esFillOpSetVal, (CESEnum_OrdType)fld.OrdType, i, false, CESEnum_BaseType.esBaseTypeString, 0);
             }
 
             var spec_ = srchRule.GetSpec_(st);

@@ -3,6 +3,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
+using System.Data.Common;
 using System.Linq;
 using System.Text;
 using BriroDor.Public;
@@ -38,7 +39,7 @@ namespace BriroDor.Models
 
         public IEnumerable<EsWxReplyRule> GetAll(int mpId)
         {
-            IEnumerable<EsWxReplyRule> list = GetAll("MpId={0}", mpId, "");
+            IEnumerable<EsWxReplyRule> list = GetAll("MpId=@mpId", new { mpId = mpId }, "");
             return list;
         }
 
@@ -143,11 +144,13 @@ namespace BriroDor.Models
             string re = "";
             using (
                 var conn =
-                    new SqlConnection(GetConnString())) 
+                    DbProviderFactories.GetFactory(EsDbHelper.connProviderName).CreateConnection()) 
             {
+                conn.ConnectionString = GetConnString();
                 conn.Open();
-                var cmd = new SqlCommand(sql, conn);
-                SqlDataReader dr = cmd.ExecuteReader();
+                var cmd = conn.CreateCommand();
+                cmd.CommandText = sql;
+                DbDataReader dr = cmd.ExecuteReader();
                 var re1 = new StringBuilder();
                 if (!dr.HasRows)
                 {
@@ -210,7 +213,7 @@ namespace BriroDor.Models
                 var rls = new cRuleQry();
                 rls.RuleId = replyRule.Name;
                 rls.RuleName = replyRule.Name;
-                rls.RuleType = Enum_RuleType.MsgQry;
+                rls.RuleType = Enum_RuleType.eRuleMessage;
                 rls.FilterCond = replyRule.Filter;
                 rls.Dts = replyRule.Dts;
                 rls.IsDistinct = false;
@@ -222,9 +225,9 @@ namespace BriroDor.Models
                 {
                   if (string.IsNullOrEmpty(row.Expr)) continue;
                   ordNo++;
-                  fill.Add(ordNo, row.Name, row.Expr, Enum_RuleFillOp.Add,
-                             CESEnum_OrdType.Normal,
-                             (short)ordNo, false, CESEnum_BaseType.Memo, 0);
+                  fill.Add(ordNo, row.Name, row.Expr, Enum_RuleFillOp.esFillOpSetVal,
+                             CESEnum_OrdType.eOrderByNone,
+                             (short)ordNo, false, CESEnum_BaseType.esBaseTypeNText, 0);
                 }
                 re = rls.GetSpec_(st);
                 if (rls.ErrNumber != 0)
@@ -245,8 +248,8 @@ namespace BriroDor.Models
         private IEnumerable<EsWxReplyFill> getFillList(string str1, Object masterId)
         {
             IEnumerable<EsWxReplyFill> list = GetAll<EsWxReplyFill>(
-                "OrdNo",
-                str1, masterId, "");
+                FkTableName,
+                str1 + "=@masterId", new { masterId }, "OrdNo");
             return list;
         }
     }

@@ -5,8 +5,6 @@ using System.Text;
 using Dapper;
 using System.Data;
 using System.Data.Common;
-using Dorberio.DbHelper;
-using Es.Dorberio.DataHelper;
 
 namespace BriroDor.Public
 {
@@ -470,11 +468,11 @@ namespace BriroDor.Public
                         // 批量插入相应的子表
                         BatchInsertSubTable(conn, trans, FkTableName, FkFldNames, subObjs);
                         
-                        // 如果有修改外键字段值，必须修改主表的外键字段
-                        sql = "update a set a." + FkFldName + "=b.Id";
-                        sql += " from " + TableName + " a, " + FkTableName + " b where b.Name=@Name";
-                        sql += " and a." + MainFldNameForUpdateId + "=b." + FkFldNameForUpdateId;
-                        sql += " and b." + FkFldNameForUpdateId + " is not null";
+                        // 新增子表记录的外键字段，改为刚新增主表记录的Id（按名称关联）
+                        sql = "update " + FkTableName + " set " + FkFldName + "=(select max(a.Id)";
+                        sql += " from " + TableName + " a where a." + MainFldNameForUpdateId + "=@Name)";
+                        sql += " where " + FkFldNameForUpdateId + "=@Name";
+                        sql += " and " + FkFldName + "=0";
                         conn.Execute(sql, new { Name = name },trans);
                     }
 

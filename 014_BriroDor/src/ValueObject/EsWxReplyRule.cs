@@ -307,6 +307,23 @@ namespace BriroDor.ValueObject
             }
         }
 
+        /// <summary>
+        /// The columns EsWxReplyRuleManager saves (InsOrUpdFieldNames): the account and the reply template are
+        /// stored as MpId and EndStrTemplate.
+        /// </summary>
+        public int MpId { get { return WxMpId; } set { WxMpId = value; } }
+        public string EndStrTemplate { get { return ReplyContent; } set { ReplyContent = value; } }
+        public string No { get; set; }
+        public string Note { get; set; }
+        public string EndStrMatchRule { get; set; }
+        public string EndStrFrom { get; set; }
+        public string EndStrOrder { get; set; }
+        public string InputWxAttri { get; set; }
+        public string SingleExpr { get; set; }
+        public string SingleRelaFilter { get; set; }
+        public bool AtLogin { get; set; }
+        public bool Enabled { get; set; }
+
         //附加填充字段
         private IEnumerable<EsWxReplyFill> _FillList;
         /// <summary>附加填充字段</summary>

@@ -103,6 +103,12 @@ namespace BriroDor.ValueObject
         /// <summary>
         /// 构造函数
         /// </summary>
+        /// <summary>The further columns EsWxQryManager saves (InsOrUpdFieldNames).</summary>
+        public string MainRetCol { get; set; }
+        public string Instr { get; set; }
+        public string RuleName { get; set; }
+        public string Remark { get; set; }
+
         public EsWxQry()
         {
             // Starts with an empty list so a new query has no fields and FldIds returns an empty
@@ -226,6 +232,10 @@ namespace BriroDor.ValueObject
         /// ?数::en:Base Type::
         /// </summary>
         public int BaseType { get; set; }
+        /// <summary>The further columns EsWxQryManager saves with each field (FkFldNames).</summary>
+        public int ColWidth { get; set; }
+        public int InWrModel { get; set; }
+        public string Remark { get; set; }
     }
 
     /// <summary>
@@ -259,5 +269,11 @@ namespace BriroDor.ValueObject
         /// ?数::en:Expr::
         /// </summary>
         public string Expr { get; set; }
+        /// <summary>The further columns EsWxReplyRuleManager saves with each fill (FkFldNames).</summary>
+        public int OrdType { get; set; }
+        public int OrdNo { get; set; }
+        public int ColNo { get; set; }
+        public int DataType { get; set; }
+        public bool AllowHtmlCode { get; set; }
     }
 }

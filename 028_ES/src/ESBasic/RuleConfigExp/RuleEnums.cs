@@ -19,6 +19,8 @@ namespace ESBasic.RuleConfigExp
         esDTypeComplex_Char,
         esDTypeFpTmp,
         esDTypeBoolean,
+        /// <summary>A person (user id): the expression catalogue lists the person's attributes under it.</summary>
+        eDataType_ManID,
     }
 
     /// <summary>
