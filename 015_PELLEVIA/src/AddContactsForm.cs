@@ -3,14 +3,7 @@ using System.Windows.Forms;
 using Ocx11;
 using System.Threading;
 using ESBasic;
-using ESBasic.Logger;
-using ESBasic.Security;
 using ESBasic.ObjectManagement;
-using ESCore.DataAccess;
-using ESCore.DataAccess.Repository;
-using ESCore.Entity;
-using ESCore.StatePattern;
-using ESBasic.ObjectManagement.Managers;
 
 public class AddContactsForm : BaseForm
 {

@@ -339,12 +339,12 @@ public class ContactSearch : BaseForm
     private void InitGrid()
     {
         grd.ClearCols();
-        grd.AddCol(UiTranslator.Translate("404", "账号"), 150, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal, false, 0);
-        grd.AddCol(UiTranslator.Translate("406", "姓名"), 100, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal, false, 0);
-        grd.AddCol(UiTranslator.Translate("405", "部门"), 150, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal, false, 0);
+        grd.AddCol(UiTranslator.Translate("404", "账号"), 150, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal);
+        grd.AddCol(UiTranslator.Translate("406", "姓名"), 100, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal);
+        grd.AddCol(UiTranslator.Translate("405", "部门"), 150, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal);
         // Width 0 hides this column. It carries the user id that btnAdd_Click parses back to an
         // int.
-        grd.AddCol("UserId", 0, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal, false, 0);
+        grd.AddCol("UserId", 0, default(MyGrid.CESEnum_GridColEditStyle), default(MyGrid.CESEnum_GridColDataType), DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, false, true, false, "", DataGridViewImageCellLayout.Normal);
         grd.ChkMultiSelect = true;
 
         ESUsers users;
@@ -430,7 +430,7 @@ public class ContactSearch : BaseForm
         ImUserContact contact;
         for (int i = 0; i < grd.RowCount; i++)
         {
-            if (grd.get_Checked(i))
+            if (grd[i])
             {
                 // Each checked row gives two records, one in each direction, so the contact
                 // becomes mutual.

@@ -234,8 +234,8 @@ public class MessageHelper
                 "", MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk);
             return false;
         }
-        ErrorDetailForm err = new ErrorDetailForm();
-        err.ShowError(frmParent,tempiErrNo, desc, pageName);
+        frmPub_EchoError err = new frmPub_EchoError();
+        err.ShowAndReturn(frmParent,tempiErrNo, desc, pageName);
         return true;
     }
 
@@ -276,7 +276,7 @@ public static class AppState
     public static string CurrentUserName;
     public static MainForm CurrentClient;
     public static LoginForm MainWindow; 
-    public static TodoReminderForm CurrentSession;
+    public static frmPub_IMShow CurrentSession;
     public static ImSocketClient ImSocket;
     public static bool IsLoggedIn;
     public static bool IsShuttingDown;

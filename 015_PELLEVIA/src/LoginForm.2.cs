@@ -3,16 +3,9 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Windows.Forms;
 using ESBasic;
-using ESBasic.ObjectManagement.Trans;
-using ESBasic.Security;
-using ESBasic.Loggers;
-using ESBasic.Network;
 using CLDBCommon;
-using ESCommonBusuness.RepositoryImp;
-using ESReport.RepositoryImp;
 using System.IO;
 using System.Drawing;
-using ESCommonBusuness;
 using System.DirectoryServices.Protocols;
 using System.DirectoryServices;
 

@@ -185,7 +185,7 @@ public class LoginForm : BaseForm
 
 
 
-        if (AppState.CurrentUser.UType == CESEnum_UserType.BUILDIN || AppState.CurrentUser.UType == CESEnum_UserType.ESCORE)
+        if (AppState.CurrentUser.UType == CESEnum_UserType.General || AppState.CurrentUser.UType == CESEnum_UserType.autoReg)
         {
             //验证esuser密码
             if (!AppState.CurrentUser.VerifyPwd(txtPwd.Text))
@@ -195,14 +195,14 @@ public class LoginForm : BaseForm
             }
 
         }
-        else if (AppState.CurrentUser.UType == CESEnum_UserType.WIN_ADUSER)
+        else if (AppState.CurrentUser.UType == CESEnum_UserType.DomainUser)
         {
             if (!valiWinUser(AppState.CurrentUser.Login, txtPwd.Text, AppState.CurrentUser.Domain))
             {
                 return;
             }
         }
-        else if (AppState.CurrentUser.UType == CESEnum_UserType.LD_USER)
+        else if (AppState.CurrentUser.UType == CESEnum_UserType.ldapUser)
         {
             if (!valiLDAPUser(txtPwd.Text))
             {

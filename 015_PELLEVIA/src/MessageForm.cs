@@ -7,9 +7,6 @@ using System.Threading;
 using System.Windows.Forms;
 using System.Diagnostics;
 using System.Runtime.InteropServices;
-using PubConst;
-using PubClass;
-using PubModule;
 public class MessageForm : BaseForm {
     private bool startMinimized;
     private int toUserId;
@@ -445,7 +442,7 @@ public class MessageForm : BaseForm {
     }
     private void SaveMessageLog(string fromDisp, string fromLogin, string toLogin, string date, string time, string body) {
         if (AppState.IsShuttingDown) {
-            AppState.CurrentScreen.SaveChatLog(AppState.CurrentImUser.ImId, fromDisp, fromLogin, toLogin, date, time, body);
+            AppState.CurrentScreen.InsertMessage(AppState.CurrentImUser.ImId, fromDisp, fromLogin, toLogin, date, time, body);
         }
     }
     private void llbSendFile_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e) {
@@ -754,8 +751,8 @@ public class MessageForm : BaseForm {
     private void mForward_Click(object sender, System.EventArgs e) {
         ESUsers allUsers = AppState.CurrentClient.Users;
         ESUsers selected = new ESUsers();
-        UserPicker picker = new UserPicker();
-        if (picker.ShowPicker(allUsers, ref selected) == System.Windows.Forms.DialogResult.OK) {
+        frmPub_SelContacts picker = new frmPub_SelContacts();
+        if (picker.ShowAndReturn(allUsers, ref selected) == System.Windows.Forms.DialogResult.OK) {
             if (selected.Count == 0) {
                 return;
             }

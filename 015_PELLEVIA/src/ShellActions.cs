@@ -15,7 +15,7 @@ public class ShellActions {
     /// </summary>
     public static void OpenMainWindow() {
         ContactWindow frs = new ContactWindow();
-        frs.ShowHistory();
+        frs.ShowAboutDialog();
     }
 
     //打开基本个人选项设置
@@ -29,8 +29,8 @@ public class ShellActions {
 
     public static void OpenChatWindow(int index = 0) {
 
-        ChatForm frm = new ChatForm();
-        frm.DisableMsgWarn(index);
+        frmPub_MsgLog frm = new frmPub_MsgLog();
+        frm.ShowAndReturn(index);
     }
 
     //在线用户发来新消息，将消息分发到消息操作层
@@ -46,10 +46,10 @@ public class ShellActions {
         // message handling.
         if (msg.MsgInfo.SourceType == CESEnum_ImQSourceType.Department ||
             msg.MsgInfo.SourceType == CESEnum_ImQSourceType.DepartMsg) { //部门消息或者部门信息
-            AppState.MainWindow.SaveDeptMsg(msg);
+            AppState.MainWindow.ReceiveLoginStatus(msg);
             return;
         }
 
-        AppState.CurrentClient.ProcessRevMsg(msg);
+        AppState.CurrentClient.HandleIncomingMessage(msg);
     }
 }

@@ -195,7 +195,7 @@ public class UiTranslator
         {
             tag = "R" + tag;
         }
-        str = StringResources.GetString(tag, "");
+        str = StringResources.GetResource(tag, "");
 
         return str;
 

@@ -210,6 +210,34 @@ public class LocalDB : BaseDBOperator
             throw new ESProgException(m_oLocal.errDescription);
     }
 
+    /// <summary>Copies the local database dba (the IM client's message log) into the file fileName.</summary>
+    public void CopyDBToFile(string fileName, IDBAccessor dba)
+    {
+        if (File.Exists(fileName)) File.Delete(fileName);
+        string sql = "vacuum into '" + fileName.Replace("'", "''") + "'";
+        if (!dba.ExecSql(ref sql, null, null, true))
+            throw new ESProgException(dba.errDescription);
+    }
+
+    /// <summary>Copies the rows of each table of the local database src into the same-named table of dest.</summary>
+    public void CopyLocalDB(IDBAccessor src, IDBAccessor dest)
+    {
+        IESRecordset tables = src.ExecQuery("select name from sqlite_master where type = 'table'");
+        for (; tables != null && !tables.eof; tables.MoveNext())
+        {
+            string name = tables.get_fieldsText("name");
+            cESParams where = new cESParams();
+            where.SetText(0, "name", name);
+            if (dest.ExecQuery("select name from sqlite_master where type = 'table' and name = ?", where).rowCount == 0) continue;
+            IESRecordset rs = src.ExecQuery("select * from \"" + name + "\"");
+            cESParams ps = new cESParams();
+            for (; !rs.eof; rs.MoveNext())
+                for (int i = 0; i < rs.fieldCount; i++) ps.SetText(i, rs.get_fieldName(i), rs.get_fieldsText(i));
+            if (ps.rowCount > 0 && !dest.InsertTable(name, ps))
+                throw new ESProgException(dest.errDescription);
+        }
+    }
+
     /// <summary>Closes the local connection; the cached definitions stay in the file.</summary>
     public void Close()
     {

@@ -27,8 +27,8 @@ namespace PELLEVIA
         /// </summary>
         public static void About()
         {
-            frmPub_About frmAbout = new frmPub_About();
-            frmAbout.ShowAndReturn();
+            ContactWindow frmAbout = new ContactWindow();
+            frmAbout.ShowAboutDialog();
         }
 
         #endregion

@@ -7,7 +7,6 @@ using System.Windows.Forms;
 using System.Threading;
 using Ocx11;
 using ESClientAuto;
-using ESCore3.CES;
 
 namespace PELLEVIA
 {
@@ -137,13 +136,13 @@ namespace PELLEVIA
 			while (true)
 			{
 				Thread.Sleep(10000);
-				if (!AppState.ImSocket.xm())
+				if (!AppState.ImSocket.SendInitialMessage())
 				{
 					try
 					{
 						SetOnline(false);
-						LoginDialog loginDialog = new LoginDialog();
-						if (loginDialog.sv() == DialogResult.OK)
+						ReconnectDialog loginDialog = new ReconnectDialog();
+						if (loginDialog.ShowReconnectDialog() == DialogResult.OK)
 						{
 							base.DialogResult = DialogResult.Retry;
 						}
@@ -249,13 +248,13 @@ namespace PELLEVIA
 			cMsgInfoNew.UserInfo.IsIm = true;
 			cMsgInfoNew.UserInfo.Db = AppState.ConnectionState.db;
 			cMsgInfoNew.UserInfo.Uid = AppState.CurrentUser.Id.ToString();
-			AppState.ImSocket.xl(cMsgInfoNew.ToXml());
+			AppState.ImSocket.Send(cMsgInfoNew.ToXml());
 			Shutdown();
 			return true;
 		}
 		private void Shutdown()
 		{
-			AppState.ImSocket.xi();
+			AppState.ImSocket.Disconnect();
 			AppState.CloseAllForms();
 			AppState.CurrentScreen.CloseLog();
 		}
@@ -341,10 +340,10 @@ namespace PELLEVIA
 				// The notice window is created on the first notice and reused for later ones.
 				if (AppState.CurrentSession == null)
 				{
-					AppState.CurrentSession = new TodoReminderForm();
+					AppState.CurrentSession = new frmPub_IMShow();
 					AppState.CurrentSession.Show();
 				}
-				AppState.CurrentSession.ShowMessage(mi);
+				AppState.CurrentSession.ShowMsg(mi);
 			}
 		}
 		private delegate MessageForm GetChatHandler(int userId, string userName);
@@ -451,9 +450,9 @@ namespace PELLEVIA
 				LoadContacts();
 				contactTree.ShowPlusMinus = false;
 				contactTree.Clear();
-				contactTree.AddNode("N0", UiTranslator.Translate("392", "最近联系人"), "", "right", "", false, true, false, default(Color), -1);
+				contactTree.AddNode("N0", UiTranslator.Translate("392", "最近联系人"), "", "right", "", false, true, false, default(Color));
 				LoadRecentContacts();
-				contactTree.AddNode("N1", UiTranslator.Translate("393", "我的好友"), "", "right", "", false, false, false, default(Color), -1);
+				contactTree.AddNode("N1", UiTranslator.Translate("393", "我的好友"), "", "right", "", false, false, false, default(Color));
 				LoadFriends();
 				LoadGroups();
 				ExpandGroups();
@@ -513,7 +512,7 @@ namespace PELLEVIA
 				{
 					if (this.ShouldShow(eSUser.Id))
 					{
-						contactTree.AddNode("N0-U-" + eSUser.Id, string.IsNullOrEmpty(eSUser.DispName) ? eSUser.Name : eSUser.DispName, "N0", this.onlineIds.Contains(eSUser.Id.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color), -1);
+						contactTree.AddNode("N0-U-" + eSUser.Id, string.IsNullOrEmpty(eSUser.DispName) ? eSUser.Name : eSUser.DispName, "N0", this.onlineIds.Contains(eSUser.Id.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color));
 					}
 				}
 			}
@@ -533,7 +532,7 @@ namespace PELLEVIA
 			{
 				if (this.ShouldShow(eSUser.Id))
 				{
-					contactTree.AddNode("N0-U-" + userId, string.IsNullOrEmpty(eSUser.DispName) ? eSUser.Name : eSUser.DispName, "N0", this.onlineIds.Contains(eSUser.Id.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color), -1);
+					contactTree.AddNode("N0-U-" + userId, string.IsNullOrEmpty(eSUser.DispName) ? eSUser.Name : eSUser.DispName, "N0", this.onlineIds.Contains(eSUser.Id.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color));
 				}
 			}
 		}
@@ -546,7 +545,7 @@ namespace PELLEVIA
 				{
 					if (this.ShouldShow(current.Id))
 					{
-						contactTree.AddNode("N1-U-" + current.Id, string.IsNullOrEmpty(current.DispName) ? current.Name : current.DispName, "N1", this.onlineIds.Contains(current.Id.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color), -1);
+						contactTree.AddNode("N1-U-" + current.Id, string.IsNullOrEmpty(current.DispName) ? current.Name : current.DispName, "N1", this.onlineIds.Contains(current.Id.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color));
 					}
 				}
 			}
@@ -578,11 +577,11 @@ namespace PELLEVIA
 						// order.
 						if (current3.SuperId == 0)
 						{
-							contactTree.AddNode("D" + current3.Id, current3.Name, "N1", "right", "", false, false, false, default(Color), -1);
+							contactTree.AddNode("D" + current3.Id, current3.Name, "N1", "right", "", false, false, false, default(Color));
 						}
 						else
 						{
-							contactTree.AddNode("D" + current3.Id, current3.Name, "D" + current3.SuperId, "right", "", false, false, false, default(Color), -1);
+							contactTree.AddNode("D" + current3.Id, current3.Name, "D" + current3.SuperId, "right", "", false, false, false, default(Color));
 						}
 					}
 				}
@@ -591,7 +590,7 @@ namespace PELLEVIA
 				{
 					if (this.ShouldShow(current4.Id))
 					{
-						contactTree.AddNode("N1-U-" + current4.Id, string.IsNullOrEmpty(current4.DispName) ? current4.Name : current4.DispName, "D" + current4.DeptId, this.onlineIds.Contains(current4.Id.ToString()) ? "online" : "offline", "", false, false, false, default(Color), -1);
+						contactTree.AddNode("N1-U-" + current4.Id, string.IsNullOrEmpty(current4.DispName) ? current4.Name : current4.DispName, "D" + current4.DeptId, this.onlineIds.Contains(current4.Id.ToString()) ? "online" : "offline", "", false, false, false, default(Color));
 					}
 				}
 			}
@@ -608,7 +607,7 @@ namespace PELLEVIA
 			// listed under it, and contacts with an empty GrpName stay only under N1.
 			foreach (string current in this.groups)
 			{
-				contactTree.AddNode("G" + current, current, "", "right", "", false, false, false, default(Color), -1);
+				contactTree.AddNode("G" + current, current, "", "right", "", false, false, false, default(Color));
 				foreach (ImUserContact current2 in this.contacts)
 				{
 					if (!string.IsNullOrEmpty(current2.GrpName))
@@ -622,7 +621,7 @@ namespace PELLEVIA
 								{
 									"G-U-",
 									current2.ContactId
-								}), string.IsNullOrEmpty(eSUser.DispName) ? eSUser.Name : eSUser.DispName, "G" + current, this.onlineIds.Contains(current2.ContactId.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color), -1);
+								}), string.IsNullOrEmpty(eSUser.DispName) ? eSUser.Name : eSUser.DispName, "G" + current, this.onlineIds.Contains(current2.ContactId.ToString()) ? "online" : "offline", "", false, false, false, default(System.Drawing.Color));
 							}
 						}
 					}
@@ -725,8 +724,8 @@ namespace PELLEVIA
 		}
 		private void addContactItem_Click(object sender, EventArgs e)
 		{
-			FindContactsForm findForm = new FindContactsForm();
-			if (findForm.ShowFindDialog(this.users) == DialogResult.OK)
+			frmPub_FindContacts findForm = new frmPub_FindContacts();
+			if (findForm.ShowAndReturn(this.users) == DialogResult.OK)
 			{
 				RefreshTree();
 			}
@@ -736,9 +735,9 @@ namespace PELLEVIA
 			string text = "";
 			GroupNameDialog nameDialog = new GroupNameDialog();
 			// The group exists only locally until a contact is moved into it.
-			if (nameDialog.gg(ref text) == DialogResult.OK)
+			if (nameDialog.ShowCreateGroupDialog(ref text) == DialogResult.OK)
 			{
-				contactTree.AddNode("G" + text, text, "", "right", "", false, false, false, default(System.Drawing.Color), -1);
+				contactTree.AddNode("G" + text, text, "", "right", "", false, false, false, default(System.Drawing.Color));
 				this.groups.Add(text);
 			}
 		}
@@ -781,7 +780,7 @@ namespace PELLEVIA
 				":",
 				AppState.ConnectionState.db
 			}).ToLower();
-			AppState.ImSocket.xl(cMsgInfoNew.ToXml());
+			AppState.ImSocket.Send(cMsgInfoNew.ToXml());
 			this.RefreshTree();
 			// The deleted contact's open chat window is closed.
 			if (AppState.OpenForms.ContainsKey(num))

@@ -5,8 +5,6 @@ using System.Drawing;
 using System.Windows.Forms;
 
 using PELLEVIA;
-using CLDBIt50;
-using CLSec51;
 
 namespace PELLEVIA
 {

@@ -30,8 +30,8 @@ namespace PELLEVIA
 			// Hidden rather than closed so the typed name, department and phone survive a Retry
 			// from the add dialog.
 			this.Hide();
-			frmPub_AddContacts v = new frmPub_AddContacts();
-			DialogResult w = v.ShowAndReturn(txtName.Text, txtDept.Text, txtTel.Text, _contactUsers);
+			ContactSearch v = new ContactSearch();
+			DialogResult w = v.ShowAddContactsDialog(txtName.Text, txtDept.Text, txtTel.Text, _contactUsers);
 			// Retry means the user wants to edit the criteria, so this hidden dialog is shown
 			// again and waits for another OK.
 			if (w == DialogResult.Retry)

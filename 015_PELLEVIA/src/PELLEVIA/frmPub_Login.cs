@@ -8,18 +8,8 @@ using System.Windows.Forms;
 using System.DirectoryServices.Protocols;
 using System.Net;
 using System.IO;
-using OurRef;
-using CLConst;
 using CLDBCommon;
-using Es.Core._3._0.Common;
-using Es.Core._3._0.Data;
-using Es.Core._3._0.Domain;
-using Es.Core._3._0.Repo;
-using CES.Client.Auto;
 using System.DirectoryServices;
-using CLDBHelper;
-using Es.Core._3._0.Base.Repo;
-using Es.Core._3._0.Base.Domain;
 
 namespace PELLEVIA
 {

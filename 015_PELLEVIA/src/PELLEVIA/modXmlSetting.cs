@@ -386,6 +386,39 @@ namespace PELLEVIA
                 ErrorControl.EchoError(null, -1, "\"设置新闻地址\" 出错:" + ex.Message, "");
             }
         }
+        //登录图片
+        public static void SetLoginImage(string val)
+        {
+            try
+            {
+                XmlElement docElement = m_docElement();
+                XmlElement item = (XmlElement)docElement.SelectSingleNode("LoginImage");
+                if (item == null)
+                {
+                    item = m_xml_doc.CreateElement("LoginImage");
+                    docElement.AppendChild(item);
+                }
+                item.SetAttribute("v", val);
+
+                m_xml_doc.Save(xml_file_path);
+            }
+            catch (Exception ex)
+            {
+                ErrorControl.EchoError(null, -1, "Error in SetLoginImage:" + ex.Message, "");
+            }
+        }
+        public static string GetLoginImage()
+        {
+            try
+            {
+                XmlElement item = (XmlElement)m_docElement().SelectSingleNode("LoginImage");
+                return item == null ? "" : item.GetAttribute("v");
+            }
+            catch (Exception)
+            {
+                return "";
+            }
+        }
         //TCPIP端口
         public static void SetTcpIpPort(string val)
         {

@@ -66,6 +66,18 @@ namespace CLDBCommon
         esopImMsg = 12, //内部即时消息转发
         esopFw = 13, //防误触创建主文档消息通知申请者
 
+        // The IM client's spellings (PELLEVIA): its login and logout, a client-to-client message the server
+        // forwards (chat, files, contacts), and the bare keep-alive.
+        loginrequest = esopLogin,
+        Logout = esopLogout,
+        ESqLogout = esopLogout,
+        ESopProxytoc = esopImMsg,
+        S_Form = esopImMsg,
+        imesopIm = esopImMsg,
+        AddContact = esopImMsg,
+        ESqDelContact = esopImMsg,
+        ContactToServer = esopImMsg,
+        SimpleData = esopNone,
     }
 
     //枚举即时访问结果消息类型
@@ -121,6 +133,32 @@ namespace CLDBCommon
 
         taskExecErr = 23, //定时任务计划执行异常
 
+        // The IM client's spellings (PELLEVIA, both of its versions). The login answer:
+        loginsucc = imLoginSucc, imQstIsImValid = imLoginSucc, Department = imLoginSucc, im_cli_team_upinfo_zone = imLoginSucc,
+        loginfail = imAlreadyLogin, imQstNotValid = imAlreadyLogin, DepartMsg = imAlreadyLogin, im_cli_team_upinfo = imAlreadyLogin,
+        // contacts coming and going:
+        ESqmgOnline = afterImLogin, NewOnlineImUsers = afterImLogin, ESqmgAlive = onlineUsers, OnlineImUsers = onlineUsers,
+        users = onlineUsers, ESqmgOffline = afterImLogout, OfflineImUsers = afterImLogout,
+        ESqmgAddContact = imAddContact, NewContact = imAddContact, AddContact = imAddContact,
+        ESqmgDelContact = imRemoveContact, DelContactUser = imRemoveContact,
+        // chat and file transfer between two clients:
+        ESqmgChat = imMsg, EImQSourceTypeC2C_Message = imMsg, S_Text = imMsg, HelloTalkMsg = imMsg,
+        EImQSourceTypeC2C_FileTransffer_Request = imFileWillSend, ESqmgFileTrans = imFileWillSend, S_FileReq = imFileWillSend,
+        NotifyRequestSendfile = imFileWillSend,
+        EImQSourceTypeC2C_FileTransffer_Request_OK = imFileAcceptRec, ESqmgFileTransAgree = imFileAcceptRec,
+        S_FileRec = imFileAcceptRec, NotifyAcceptSendfile = imFileAcceptRec,
+        EImQSourceTypeC2C_FileTransffer_Request_NO = imFileRefuseRec, ESqmgSendFilesToListAgree = imFileRefuseRec,
+        EImQSourceTypeC2C_FileTransffer = imFileSend, ESqmgSendFilesToList = imFileSend, S_File = imFileSend,
+        NotifyReceiverReadyfile = imFileSend,
+        EImQSourceTypeC2C_FileTransffer_Cancel = imFileCancel, S_FileCancel = imFileCancel, NotifyCancelSendfile = imFileCancel,
+        S_FileCut = imDisconnect, NotifyUnknownReceiverfile = imDisconnect,
+        // work items on the reminder:
+        pddb = wfTodo, pddb_check = wfBack, pddb_delegate = wfDeadLine,
+        // notices no other part sends:
+        cCoLoginAuth = 30, ESqmgAnnounce = 31, cAnounce = 32, ESqmgFileServerChangeAgreeNotifyFromServer = 33,
+        ESqsFileServerChangeAgreeAgreeResultServerToClient = 34, ESqmqFileServerChangeNotifyAgreeServerToOther = 35,
+        ESqmgRecallMsgFromServer = 36, ESqmgRecallMsgResultFromServer = 37, ESqmgUpdateContactGroupFromServer = 38,
+        email = 39, email_reminder = 40, email_undo = 41, groups = 42,
     }
 
     //登陆校验的错误反馈消息

@@ -4,8 +4,6 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Text;
 using System.Windows.Forms;
-using Ocx11Lib;
-using ESCore3Lib;
 using System.Threading;
 using System.IO;
 using System.DirectoryServices;
@@ -14,7 +12,6 @@ using DS = System.DirectoryServices; using DP = System.DirectoryServices.Protoco
 using System.Net;
 using CLDBCommon;
 using System.Net.NetworkInformation;
-using yYRmkSthUzKOxPgnJquRCIdlKurH;
 
 namespace PELLEVIA
 {
@@ -249,7 +246,7 @@ namespace PELLEVIA
             try
             {
                 Global.g_socket = new cSocket();
-                Global.g_socket.Init(cboServer.Text, Global.g_connState.proxy);
+                Global.g_socket.Init(cboServer.Text);
             }
             catch (Exception ex)
             {

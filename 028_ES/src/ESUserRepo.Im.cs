@@ -1,0 +1,133 @@
+using System;
+using System.Collections.Generic;
+using CLDBCommon;
+using ESCore3;
+
+/// <summary>
+/// The IM client's contacts of a user (ES_ImUserContact: contactId, alias, grpName) and its contact groups
+/// (ES_ImContactGrp), and the user list in the form the clients ask for it.
+/// </summary>
+public partial class ESUserRepo : BOSet
+{
+    /// <summary>
+    /// Users filtered as the callers ask: by role (roleName), type (uType, -1 for any), departments (deptIds),
+    /// the listed ids (inUserIds), valid accounts only (AccState 0) and manager (mgrId, 0 for any).
+    /// </summary>
+    public ESUsers GetList(string roleName, int roleId, int uType = -1, string deptIds = "", bool withSubDept = false,
+        string inUserIds = "", bool validOnly = false, int mgrId = 0, bool withRightInfo = false, bool withRecent = true,
+        bool withChargeDept = false)
+    {
+        if (!string.IsNullOrEmpty(roleName)) return GetList(roleName);
+        ESUsers us = new ESUsers();
+        MainTable.ClearValuesAndFilter();
+        if (uType >= 0) MainTable.SetFilter("UType", uType);
+        if (!string.IsNullOrEmpty(deptIds)) MainTable.SetFilterIn("DeptId", deptIds);
+        if (!string.IsNullOrEmpty(inUserIds)) MainTable.SetFilterIn("UserId", inUserIds);
+        if (validOnly) MainTable.SetFilter("AccState", 0);
+        if (!MainTable.GetList(false, "")) ThrowError(MainTable.ErrInfo);
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            ESUser u = getBoClone(i);
+            if (!us.ContainsKey(u.Login)) us.Add(u.Login, u, u.Id);
+        }
+        return us;
+    }
+
+    /// <summary>The contacts of userId, those of group grpName only when it is given.</summary>
+    public ImUserContacts GetImUserContact(int userId, string grpName)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        string sql = "select UserId, contactId, alias, grpName from ES_ImUserContact where UserId = ?";
+        if (!string.IsNullOrEmpty(grpName)) { ps.SetText(1, "grpName", grpName); sql += " and grpName = ?"; }
+        IESRecordset rs = m_oDba.ExecQuery(sql, ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        ImUserContacts list = new ImUserContacts();
+        for (; !rs.eof; rs.MoveNext())
+        {
+            ImUserContact c = new ImUserContact();
+            c.UserId = rs.get_fieldsInt("UserId");
+            c.ContactId = rs.get_fieldsInt("contactId");
+            c.Alias = rs.get_fieldsText("alias");
+            c.GrpName = rs.get_fieldsText("grpName");
+            list.Add(c);
+        }
+        return list;
+    }
+
+    /// <summary>The names of userId's contact groups.</summary>
+    public List<string> GetImContactGrp(int userId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        IESRecordset rs = m_oDba.ExecQuery("select grpName from ES_ImContactGrp where UserId = ? order by grpName", ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        List<string> list = new List<string>();
+        for (; !rs.eof; rs.MoveNext()) list.Add(rs.get_fieldsText("grpName"));
+        return list;
+    }
+
+    /// <summary>Adds the contacts (each with its UserId), leaving out those already there.</summary>
+    public bool AddImContact(ImUserContacts contacts)
+    {
+        foreach (ImUserContact c in contacts)
+        {
+            cESParams ps = new cESParams();
+            ps.SetInt(0, "UserId", c.UserId);
+            ps.SetInt(1, "contactId", c.ContactId);
+            ps.SetText(2, "alias", c.Alias ?? "");
+            ps.SetText(3, "grpName", c.GrpName ?? "");
+            if (!Exec("insert into ES_ImUserContact (UserId, contactId, alias, grpName) select ?, ?, ?, ? where not exists " +
+                "(select 1 from ES_ImUserContact where UserId = " + c.UserId + " and contactId = " + c.ContactId + ")", ps)) return false;
+        }
+        return true;
+    }
+
+    public bool DelImContact(int userId, int contactId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        ps.SetInt(1, "contactId", contactId);
+        return Exec("delete from ES_ImUserContact where UserId = ? and contactId = ?", ps);
+    }
+
+    /// <summary>Puts the listed contacts (comma list of ids) of userId into group grpName ("" for none).</summary>
+    public bool UpdateContactGrp(int userId, string contactIds, string grpName)
+    {
+        foreach (string id in (contactIds ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+        {
+            cESParams ps = new cESParams();
+            ps.SetText(0, "grpName", grpName ?? "");
+            ps.SetInt(1, "UserId", userId);
+            ps.SetInt(2, "contactId", Convert.ToInt32(id));
+            if (!Exec("update ES_ImUserContact set grpName = ? where UserId = ? and contactId = ?", ps)) return false;
+        }
+        return true;
+    }
+
+    public bool AddContactGrp(int userId, string grpName)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        ps.SetText(1, "grpName", grpName);
+        return Exec("insert into ES_ImContactGrp (UserId, grpName) values (?, ?)", ps);
+    }
+
+    /// <summary>Removes the group; its contacts stay, in no group.</summary>
+    public bool DelImContactGrp(int userId, string grpName)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        ps.SetText(1, "grpName", grpName);
+        return Exec("update ES_ImUserContact set grpName = '' where UserId = ? and grpName = ?", ps)
+            && Exec("delete from ES_ImContactGrp where UserId = ? and grpName = ?", ps);
+    }
+
+    private bool Exec(string sql, cESParams ps)
+    {
+        ClearErr();
+        if (!m_oDba.ExecSql(ref sql, ps)) { SetErr(m_oDba.errDescription); return false; }
+        m_oDba.CommitTrans();
+        return true;
+    }
+}
