@@ -17,8 +17,6 @@ public class LoginForm : BaseForm
 
     public LoginForm()
     {
-        System.Threading.Thread.CurrentThread.ApartmentState = System.Threading.ApartmentState.Unknown;
-        System.Threading.Thread.CurrentThread.ApartmentState = System.Threading.ApartmentState.STA;
         InitializeComponent();
     }
 

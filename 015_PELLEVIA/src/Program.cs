@@ -13,8 +13,6 @@ static class AppEntry
         Application.EnableVisualStyles();
         Application.SetCompatibleTextRenderingDefault(false);
 
-        Thread.CurrentThread.ApartmentState = ApartmentState.Unknown;
-        Thread.CurrentThread.ApartmentState = ApartmentState.STA;
 
         Application.Run(new LoginForm());
     }
