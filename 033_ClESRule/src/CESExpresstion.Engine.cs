@@ -79,6 +79,7 @@ namespace ClESRule
             st.isLocal = isLocal ? 1 : 0;
             st.isWeb = isWeb;
             st.loginInfo.sesId = sesId;
+            st.assigned = 1;
             m_st = st;
             m_connected = true;
             m_dts.Clear();

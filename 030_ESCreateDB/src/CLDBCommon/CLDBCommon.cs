@@ -142,7 +142,7 @@ namespace CLDBCommon
         ESqmgAddContact = imAddContact, NewContact = imAddContact, AddContact = imAddContact,
         ESqmgDelContact = imRemoveContact, DelContactUser = imRemoveContact,
         // chat and file transfer between two clients:
-        ESqmgChat = imMsg, EImQSourceTypeC2C_Message = imMsg, S_Text = imMsg, HelloTalkMsg = imMsg,
+        ESqmgChat = imMsg, EImQSourceTypeC2C_Message = imMsg, cCoLoginAuth = imMsg, S_Text = imMsg, HelloTalkMsg = imMsg,
         EImQSourceTypeC2C_FileTransffer_Request = imFileWillSend, ESqmgFileTrans = imFileWillSend, S_FileReq = imFileWillSend,
         NotifyRequestSendfile = imFileWillSend,
         EImQSourceTypeC2C_FileTransffer_Request_OK = imFileAcceptRec, ESqmgFileTransAgree = imFileAcceptRec,
@@ -155,7 +155,7 @@ namespace CLDBCommon
         // work items on the reminder:
         pddb = wfTodo, pddb_check = wfBack, pddb_delegate = wfDeadLine,
         // notices no other part sends:
-        cCoLoginAuth = 30, ESqmgAnnounce = 31, cAnounce = 32, ESqmgFileServerChangeAgreeNotifyFromServer = 33,
+        ESqmgAnnounce = 31, cAnounce = 32, ESqmgFileServerChangeAgreeNotifyFromServer = 33,
         ESqsFileServerChangeAgreeAgreeResultServerToClient = 34, ESqmqFileServerChangeNotifyAgreeServerToOther = 35,
         ESqmgRecallMsgFromServer = 36, ESqmgRecallMsgResultFromServer = 37, ESqmgUpdateContactGroupFromServer = 38,
         email = 39, email_reminder = 40, email_undo = 41, groups = 42,
