@@ -159,6 +159,8 @@ public enum CESEnum_BaseType : int {
     esbReformulate = esBaseTypeString,
     esbText = esBaseTypeString,
     esbYes = esBaseTypeNum,
+    // The spellings of MiviBex.BLL.
+    BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -611,6 +613,7 @@ public enum CESEnum_LogType : int {
     ExportReportPageAction = UserOperation,
     Login = UserOperation,
     Operation = UserOperation,
+    insertRecord = UserOperation, // MiviBex.Web's spelling
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
@@ -1055,6 +1058,8 @@ public enum CESEnum_SysId : int {
     SysIdWebApiSetting = 96,
     SysIdOAuthToken = 97,
     NULL = none,
+    // The spellings of MiviBex.BLL.
+    ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,

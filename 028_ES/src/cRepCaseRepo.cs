@@ -161,24 +161,6 @@ public class cRepCaseRepo : BOSet
         return ErrNumber == 0;
     }
 
-    /// <summary>The case links whose numbers are in the comma list linkNos: LinkNo and display; null on an error.</summary>
-    public IESRecordset GetCaseLinkByLinkNos(string linkNos)
-    {
-        string[] nos = linkNos.Split(',');
-        cESParams ps = new cESParams();
-        for (int i = 0; i < nos.Length; i++) ps.SetText(i, "No" + i, nos[i]);
-        string sql = "select No as LinkNo, Display as display from ES_CaseLink where No in (" + string.Join(",", System.Linq.Enumerable.Repeat("?", nos.Length)) + ")";
-        try
-        {
-            return m_oDba.ExecQuery(sql, ps);
-        }
-        catch (Exception e)
-        {
-            SetErr("Error in cRepCaseRepo.GetCaseLinkByLinkNos: " + e.Message);
-            return null;
-        }
-    }
-
     /// <summary>
     /// Locks or unlocks a case (ES_RepCase.LockState, LockDeleteState): a value of -1 turns the current state
     /// over (locked to unlocked and back), any other value is set as given.
@@ -405,5 +387,19 @@ public class cRepCaseRepo : BOSet
         if (!MainTable.GetList(false, "RcId,RcDesc")) ThrowError(MainTable.ErrInfo);
         for (int i = 0; i < MainTable.RecordNum; i++) r[MainTable.GetFldText("RcId", i)] = MainTable.GetFldText("RcDesc", i);
         return r;
+    }
+
+    /// <summary>Case id (Nos, and LinkNo as the web lists read it) and description (CaseName, and display) of each case a comma list of case links names.</summary>
+    public IESRecordset GetCaseLinkByLinkNos(string linkNos)
+    {
+        cESParams pars = new cESParams();
+        List<string> marks = new List<string>();
+        foreach (string no in (linkNos ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+        {
+            pars.SetText(marks.Count, "p" + marks.Count, no);
+            marks.Add("?");
+        }
+        if (marks.Count == 0) marks.Add("null");
+        return m_oDba.ExecQuery("select RcId as Nos, RcDesc as CaseName, RcId as LinkNo, RcDesc as display from ES_RepCase where RcId in (" + string.Join(",", marks) + ")", pars);
     }
 }
