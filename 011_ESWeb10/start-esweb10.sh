@@ -1,10 +1,10 @@
 #!/bin/sh
 # Starts the ESWeb10 site (the VB WebForms site: 011_ESWeb10/src, whose App.vbproj builds bin/ESWeb10.dll) in
-# Debian's fastcgi-mono-server4 behind nginx, on http://127.0.0.1:$ESWEB10_PORT/ (8090 unless set).
+# Debian's fastcgi-mono-server4 behind nginx, on http://127.0.0.1:$ESWEB10_PORT/ (8091 unless set).
 # Stop it with: start-esweb10.sh stop
 set -e
 root=${ESWEB10_ROOT:-$(cd "$(dirname "$0")/src" && pwd)}
-port=${ESWEB10_PORT:-8090}
+port=${ESWEB10_PORT:-8091}
 run=${ESWEB10_RUN:-/tmp/esweb10}
 mkdir -p "$run"
 if [ "$1" = "stop" ]; then

@@ -1,0 +1,75 @@
+Imports System.IO
+Imports System.Net.Http
+Imports System.Text
+Imports Xunit
+
+''' <summary>The site as its users run it: 011_ESWeb10/start-esweb10.sh (fastcgi-mono-server4 behind nginx) on port 8093.</summary>
+Public Class Site
+    Implements IDisposable
+    Public Const Url As String = "http://127.0.0.1:8093/"
+    Private ReadOnly m_script As String, m_run As String
+
+    Public Sub New()
+        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(root, "Backend.sln"))
+            root = Path.GetDirectoryName(root)
+        End While
+        m_script = Path.Combine(root, "011_ESWeb10", "start-esweb10.sh")
+        m_run = Path.Combine(Path.GetTempPath(), "esweb10-test-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Run("")
+    End Sub
+
+    Private Sub Run(arg As String)
+        Dim psi As New ProcessStartInfo("/bin/sh", m_script & " " & arg) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("ESWEB10_PORT") = "8093"
+        psi.EnvironmentVariables("ESWEB10_RUN") = m_run
+        Using p = Process.Start(psi)
+            p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+        End Using
+    End Sub
+
+    Public Function Client() As HttpClient
+        Return New HttpClient() With {.BaseAddress = New Uri(Url), .Timeout = TimeSpan.FromMinutes(3)}
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Run("stop")
+    End Sub
+End Class
+
+''' <summary>DataQuery.asmx, the site's web service for other programs (to-do lists, reports, templates).</summary>
+Public Class DataQueryTests
+    Implements IClassFixture(Of Site)
+    Private ReadOnly m_site As Site
+
+    Public Sub New(site As Site)
+        m_site = site
+    End Sub
+
+    <Fact>
+    Public Sub TheServiceDescribesItsWebMethods()
+        Using c = m_site.Client()
+            Dim wsdl As String = c.GetStringAsync("ESWeb10/ESWeb10/DataQuery.asmx?wsdl").Result
+            Assert.Contains("GetToDoListByLoginName", wsdl)
+            Assert.Contains("GetReportsByName", wsdl)
+        End Using
+    End Sub
+
+    ''' <summary>A caller whose SOAP header names no user of WebServiceConfig.xml gets a fault, not data.</summary>
+    <Fact>
+    Public Sub ACallerNotInTheServiceConfigurationIsRefused()
+        Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
+            "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>nobody</User><Password>x</Password></MySoapHeader></soap:Header>" &
+            "<soap:Body><GetToDoList xmlns=""http://www.dormero.com/""><db>ES_Tests_App</db><queryParams></queryParams><outerFields></outerFields><orderBy></orderBy></GetToDoList></soap:Body></soap:Envelope>"
+        Using c = m_site.Client()
+            Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
+            req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")
+            req.Headers.Add("SOAPAction", """http://www.dormero.com/GetToDoList""")
+            Dim resp = c.SendAsync(req).Result
+            Dim body As String = resp.Content.ReadAsStringAsync().Result
+            Assert.Equal(Net.HttpStatusCode.InternalServerError, resp.StatusCode)
+            Assert.Contains("soap:Fault", body)
+        End Using
+    End Sub
+End Class
