@@ -1,6 +1,7 @@
 #!/bin/sh
 # Starts the ESWeb10 site (the VB WebForms site: 011_ESWeb10/src, whose App.vbproj builds bin/ESWeb10.dll) in
 # Debian's fastcgi-mono-server4 behind nginx, on http://127.0.0.1:$ESWEB10_PORT/ (8091 unless set).
+# The native stand-ins in bin (libkernel32.so) are found through LD_LIBRARY_PATH, as ASP.NET runs shadow copies.
 # Stop it with: start-esweb10.sh stop
 set -e
 root=${ESWEB10_ROOT:-$(cd "$(dirname "$0")/src" && pwd)}
@@ -35,7 +36,7 @@ http {
 }
 EOF
 rm -f "$run/fcgi.sock"
-MONO_IOMAP=all nohup fastcgi-mono-server4 --applications=/:"$root" --socket=unix --filename="$run/fcgi.sock" \
+LD_LIBRARY_PATH="$root/bin" MONO_IOMAP=all nohup fastcgi-mono-server4 --applications=/:"$root" --socket=unix --filename="$run/fcgi.sock" \
     > "$run/fcgi.log" 2>&1 &
 echo $! > "$run/fcgi.pid"
 i=0

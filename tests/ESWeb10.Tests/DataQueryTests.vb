@@ -38,12 +38,18 @@ Public Class Site
     End Sub
 End Class
 
-''' <summary>DataQuery.asmx, the site's web service for other programs (to-do lists, reports, templates).</summary>
-Public Class DataQueryTests
-    Implements IClassFixture(Of Site)
-    Private ReadOnly m_site As Site
+''' <summary>One started site for all the tests.</summary>
+<CollectionDefinition("site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of AppSite)
+End Class
 
-    Public Sub New(site As Site)
+''' <summary>DataQuery.asmx, the site's web service for other programs (to-do lists, reports, templates).</summary>
+<Collection("site")>
+Public Class DataQueryTests
+    Private ReadOnly m_site As AppSite
+
+    Public Sub New(site As AppSite)
         m_site = site
     End Sub
 

@@ -13,29 +13,29 @@ Namespace ESWeb10.ESWeb10
 
     ''' <summary>
     ''' One logged-in web session: the core's connection state and what the pages keep beside it.
-    ''' Held in Session("conn").
+    ''' Held in Session("conn"); a value, as the pages declare it without New and pass it ByRef to be filled.
     ''' </summary>
-    Public Class connInfo
+    Public Structure connInfo
         Public m_stateForEsCore3 As CESTypeConnState
-        Public localDBKey As String = ""
+        Public localDBKey As String
         Public localDba As IDBAccessor
         Public loginType As CESEnum_LoginType
-        Public loginAppName As String = ""
-        Public UserLoginName As String = ""
-        Public clnVersion As String = ""
+        Public loginAppName As String
+        Public UserLoginName As String
+        Public clnVersion As String
         Public feature As Integer
         Public m_oUserOption As CESType_UserOption
         Public workByReplacer As Boolean
         Public replacerId As Integer
-        Public replacerName As String = ""
+        Public replacerName As String
         Public connCount As Integer
         Public addLogOnLogout As Boolean
-        Public hostname As String = ""
+        Public hostname As String
         Public HasWorkFlow As Boolean
-        Public loginInfoForShow As String = ""
+        Public loginInfoForShow As String
         Public un As Integer
         Public AcctDay As Integer
-        Public DftRtId As String = ""
+        Public DftRtId As String
 
         ''' <summary>The session's local database, under the names the form code uses for it.</summary>
         Public Property localDBConn As IDBAccessor
@@ -55,7 +55,7 @@ Namespace ESWeb10.ESWeb10
                 localDba = value
             End Set
         End Property
-    End Class
+    End Structure
 
     ''' <summary>
     ''' The case a form shows: template, case, work item and what the template allows on it.
