@@ -83,6 +83,7 @@ namespace ES_Tests
             listener.Start();
             new Thread(() => Serve(listener)) { IsBackground = true }.Start();
             SettingsStore.SetTcpIpPort(((IPEndPoint)listener.LocalEndpoint).Port.ToString());
+            SettingsStore.SetShowOffline("1");
 
             LoginForm login = new LoginForm();
             login.Show();
@@ -91,7 +92,8 @@ namespace ES_Tests
             ((Control)Field(login, "cboUser")).Text = imId;
             ((Control)Field(login, "txtPwd")).Text = "Pw-12345";
 
-            // The main window is modal: what it shows is checked while it is open, then it is closed.
+            // The main window is modal: what it shows is checked while it is open, then the user logs out
+            // through its re-login item.
             string tree = null, shown = null;
             cMsgInfoNew sent = null;
             MessageForm chat = null;
@@ -100,7 +102,6 @@ namespace ES_Tests
             timer.Tick += (s, e) =>
             {
                 MainForm main = AppState.CurrentClient;
-                if (DateTime.Now > deadline.AddSeconds(-45)) foreach (Form f in new System.Collections.ArrayList(Application.OpenForms)) { string t = f.GetType().Name + ":" + f.Text; foreach (Control c in f.Controls) t += "|" + c.Text; System.IO.File.AppendAllText("/tmp/pvdebug.txt", t + "\n"); if (f is frmPub_EchoError) f.Close(); }
                 if (main == null || !main.Visible) return;
                 if (chat == null)
                 {
@@ -122,7 +123,7 @@ namespace ES_Tests
                         answer.MsgInfo.ESop = CESEnum_IMesop.esopImMsg;
                         answer.MsgInfo.SourceType = CESEnum_ImQSourceType.imMsg;
                         answer.MsgInfo.FromDisp = friend.Name;
-                        answer.MsgInfo.Body = @"{\rtf1 Yes, see you there}";
+                        answer.MsgInfo.Body = new RichTextBox { Text = "Yes, see you there" }.Rtf;
                         answer.UserInfo.Uid = friend.Id.ToString();
                         answer.UserInfo.UserName = friend.Name;
                         client.Send(Encoding.UTF8.GetBytes(answer.ToXml()));
@@ -135,7 +136,7 @@ namespace ES_Tests
                 if (shown != null || DateTime.Now > deadline)
                 {
                     timer.Stop();
-                    main.DialogResult = DialogResult.Cancel;
+                    Call(main, "reLoginItem_Click", main, EventArgs.Empty);
                 }
             };
             timer.Start();
@@ -152,6 +153,10 @@ namespace ES_Tests
             Assert.Contains("Lunch at noon?", sent.MsgInfo.Body);
             Assert.NotNull(shown);
             Assert.Contains("Lunch at noon?", shown);
+            cMsgInfoNew logout = null;
+            while (received.TryTake(out logout, 5000) && logout.MsgInfo.ESop != CESEnum_IMesop.esopLogout) { }
+            Assert.NotNull(logout);
+            Assert.Equal(me.Id + ":" + EsDatabase.AppDb.ToLower(), logout.MsgInfo.StopSesIds);
         }
     }
 }
