@@ -213,6 +213,7 @@ public class LocalDB : BaseDBOperator
     /// <summary>Copies the local database dba (the IM client's message log) into the file fileName.</summary>
     public void CopyDBToFile(string fileName, IDBAccessor dba)
     {
+        fileName = fileName.Replace('\\', Path.DirectorySeparatorChar);
         if (File.Exists(fileName)) File.Delete(fileName);
         string sql = "vacuum into '" + fileName.Replace("'", "''") + "'";
         if (!dba.ExecSql(ref sql, null, null, true))
