@@ -23,7 +23,7 @@ namespace MiviBex.DAL
             strSql.Append("(ClassId,DtId,TableName,BuiltIn,ObjId,TabDtType,DBType,CreateUserId,CreateUser,CreateTime,ModUserId,ModUser,ModTime)");
             strSql.Append(" values ");
             strSql.Append("(@ClassId,@DtId,@TableName,@BuiltIn,@ObjId,@TabDtType,@DBType,@CreateUserId,@CreateUser,@CreateTime,@ModUserId,@ModUser,@ModTime);");
-            strSql.Append("select @TableId=SCOPE_IDENTITY()");
+            strSql.Append("select SCOPE_IDENTITY()");
 
             try
             {
@@ -235,7 +235,7 @@ namespace MiviBex.DAL
         {
             try
             {
-                using (var rs = DBWrapper.ExecuteReader(sql, dbName))
+                using (var rs = DBWrapper.ExecuteReader(sql, dbName, tableName).CreateDataReader())
                 {
                     DataTable dt = new DataTable(tableName);
                     dt.Load(rs);
