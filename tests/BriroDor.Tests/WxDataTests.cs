@@ -28,9 +28,7 @@ namespace ES_Tests
         public WxDataTests(EsDatabase db)
         {
             this.db = db;
-            st = db.App;
-            st.loginInfo.userId = 1;
-            st.loginInfo.userName = "WeChat admin";
+            st = db.As(db.NewUser("Pw-12345"));
             db.NewTemplate(st, ref table);
             EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Apple')");
             EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Banana')");

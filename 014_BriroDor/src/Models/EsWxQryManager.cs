@@ -301,8 +301,8 @@ namespace BriroDor.Models
                     strSqlOrderPart = strSqlOrderPart.Replace("ASC", "");
                     strSqlOrderPart = strSqlOrderPart.Replace("DESC", "DESC");
                     strResult += " ORDER BY " + strSqlOrderPart;
-                    return strResult;
                 }
+                return strResult;
             }
 
 
@@ -440,7 +440,7 @@ namespace BriroDor.Models
                     columnName = "[" + columnName + "]";
                 }
                 Str_ = PubSet.AppItemToList(columnName + " LIKE @p" + i, Str_, " OR ", false);
-                DBHelper.SetCol(ref Pars, "p" + i, strSearch);
+                DBHelper.SetCol(ref Pars, "@p" + i, strSearch);
                 i++;
             }
 
