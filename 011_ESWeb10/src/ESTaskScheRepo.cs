@@ -4,7 +4,6 @@ using System.Text;
 using System.Web;
 using CLDBCommon;
 using EsWeb.Utility;
-using System.DirectoryServices.Protocols;
 using ESBasic;
 
 /// <summary>

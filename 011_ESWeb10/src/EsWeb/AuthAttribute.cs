@@ -5,7 +5,6 @@ using System.Web.Mvc;
 
 using CLDBCommon;
 using CoESDBWrapperLib_x64;
-using DEFINE;
 
 
 namespace EsWeb
@@ -47,6 +46,7 @@ namespace EsWeb
     /// </summary>
     public class AuthAttribute : ActionFilterAttribute, IAuthorizationFilter
     {
+        public const string Role_Admin_DeptAdmin = "Admin,DeptAdmin", Role_Admin_DeptAdmin_AuthAdmin = "Admin,DeptAdmin,AuthAdmin";
         public AuthAttribute(params string[] roles)
         {
             if (roles != null && roles.Length > 0)

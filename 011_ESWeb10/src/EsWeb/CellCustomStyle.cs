@@ -1,4 +1,3 @@
-using EsDm.Models;
 using System;
 using System.Collections;
 using System.Globalization;

@@ -93,7 +93,7 @@ namespace EsWeb
         /// <param name="allSheets">是否导入所有sheet</param>
         /// <param name="fmt"></param>
         /// <returns>返回的DataSet</returns> 
-        public static DataSet ReadExcel(string path, bool allSheets = false, CESEnum_fileFormat fmt = CESEnum_fileFormat.fmt_XLS)
+        public static DataSet ReadExcel(string path, bool allSheets = false, CESEnum_fileFormat fmt = CESEnum_fileFormat.xls)
         {
             // If the first attempt fails, this stream is left open when the second one is created.
             FileStream fileStream = new FileStream(path, FileMode.Open, FileAccess.Read);
@@ -105,7 +105,7 @@ namespace EsWeb
                 fileStream = new FileStream(path, FileMode.Open, FileAccess.Read);
                 // On a failed parse the format is swapped for the retry; fmt itself is not used by
                 // the stream overload.
-                fmt = fmt == CESEnum_fileFormat.fmt_XLSX ? CESEnum_fileFormat.fmt_XLS : CESEnum_fileFormat.fmt_XLSX;
+                fmt = fmt == CESEnum_fileFormat.xlsx ? CESEnum_fileFormat.xls : CESEnum_fileFormat.fmt_XLSX;
                 ds = ReadExcel(fileStream, false, fmt);
                 // Both attempts failed, so an empty DataSet is returned rather than null.
                 if (ds == null)
@@ -120,7 +120,7 @@ namespace EsWeb
         /// <param name="allSheets">是否导入所有sheet</param>
         /// <param name="fmt"></param>
         /// <returns></returns>
-        public static DataSet ReadExcel(Stream stream, bool allSheets = false, CESEnum_fileFormat fmt = CESEnum_fileFormat.fmt_XLSX)
+        public static DataSet ReadExcel(Stream stream, bool allSheets = false, CESEnum_fileFormat fmt = CESEnum_fileFormat.xlsx)
         {
             DataSet ds = new DataSet();
             IWorkbook workbook;

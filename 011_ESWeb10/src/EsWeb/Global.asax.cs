@@ -18,22 +18,9 @@ using Spire.Xls;
 
 using ESBasic;
 
-using ESDrawing;
-using ESDrawing.Base;
 
-using ESBasic.Helpers;
-using ESPlus.Application.Basic;
-using ESPlus.FileTransceiver;
-using ESPlus.DrawingStyle.ESTranslator;
-using ESPlus.DrawingStyle.Adapter;
-using ESPlus.Atom;
-using ESPlus.Rapid;
 using ESCore;
-using ESDrawing.Element;
 using EsWeb.Utility;
-using EsWeb.Controllers.Api;
-using ClEsNfs;
-using ESMailServerRes;
 using System.Security.Cryptography.X509Certificates;
 using System.Net.Security;
 using System.Web.Http;

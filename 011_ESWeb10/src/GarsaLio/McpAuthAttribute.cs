@@ -4,9 +4,9 @@ using System.Web.Mvc;
 using System.Net.NetworkInformation;
 using System.Net;
 using System.Net.Http;
-using GarsaLio.Utility;
+using EsWeb.Utility;
 
-namespace GarsaLio
+namespace EsWeb
 {
     public class McpAuthAttribute : FilterAttribute, IAuthorizationFilter
     {
@@ -25,7 +25,7 @@ namespace GarsaLio
             // is cut off whatever the casing.
             string token = authHeader.Substring("Bearer ".Length).Trim();
 
-            GarsaLio.Models.McpJwtUser user = JwtHelper.VefifyToken<GarsaLio.Models.McpJwtUser>(token);
+            EsWeb.Models.McpJwtUser user = JwtHelper.VefifyToken<EsWeb.Models.McpJwtUser>(token);
             if (user == null)
             {
                 filterContext.Result = McpResult.Err(201, "token 无效", reqId);
@@ -40,7 +40,7 @@ namespace GarsaLio
             }
 
             // 校验用户存在且可用（软校验）
-            CESTypeConnState conn = GarsaLio.Models.StateManager.StaticConn;
+            CESTypeConnState conn = EsWeb.Models.StateManager.StaticConn;
             // Setting db changes the shared StaticConn object that StateManager returns, so the
             // value stays set after this request.
             conn.db = user.es_db;

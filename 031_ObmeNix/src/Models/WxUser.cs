@@ -1,7 +1,6 @@
 #region
 
 using System.Web;
-using ESBaseObjLib;
 
 #endregion
 

@@ -2,10 +2,8 @@
 
 using System.Collections.Generic;
 using System.Web;
-using ESBaseObjLib;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
-using ESWebCore12;
 
 #endregion
 

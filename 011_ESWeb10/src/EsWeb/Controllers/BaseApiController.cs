@@ -4,10 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Web;
 using System.Web.Mvc;
-using CESDesignService;
 using ESBasic;
-using ESCore3.AppDomains;
-using ESCore3.Files;
 using ESCore3.Public;
 using System.Data;
 using System.Threading;
@@ -18,16 +15,9 @@ using EsWeb.Models;
 using EsWeb.Utility;
 using EsWeb.Utility.ESWebCore;
 using System.Text.RegularExpressions;
-using ESCore3.ESEvents;
-using ESCore3.ESUsers;
 using System.Xml;
 using System.Drawing;
-using ESCore3.LOG;
-using ClESRule_x64;
-using ESDm_x64;
-using ESBarcode;
 using Spire.Xls;
-using Microsoft.Threading.Tasks;
 using StackExchange.Redis;
 
 namespace EsWeb.Controllers

@@ -5,16 +5,10 @@ using System.Xml;
 using System.Data;
 using System.Web;
 using System.Web.Mvc;
-using ClESStdDef_Net;
-using ClESRule_Net;
-using CLEnumDef_Net;
 using CLDBCommon;
-using CLStdDef_Net;
-using ESDm_Net;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using EsWeb.Models;
-using EsWeb.Filters;
 
 namespace EsWeb.Controllers
 {

@@ -8,7 +8,6 @@ using System.Web.Mvc;
 using System.Xml;
 using CLDBCommon;
 using EsBarcode;
-using ESDm;
 using EsWeb.Models;
 using EsWeb.Utility;
 
@@ -19,8 +18,7 @@ namespace EsWeb.Controllers
     /// 公共：公共数据
     /// 公共：SQL
     /// </summary>
-    [AuthAttribute("Admin,DeptAdmin,Designer")]
-    public class ComponentController : ModuleController 
+    public partial class ComponentController : ModuleController 
     {
         #region 公用SQL与数据集
         /// <summary>

@@ -8,14 +8,12 @@ using System.Web.Mvc;
 
 using CLDBCommon;
 
-using EsCom;
 using EsWeb.Models;
 using EsWeb.Utility;
 
 namespace EsWeb.Controllers
 {
-    [Auth(new string[] { "Admin,DeptAdmin,Designer" })]  
-    public class ComponentController : ModuleController
+    public partial class ComponentController : ModuleController
     {
 
 

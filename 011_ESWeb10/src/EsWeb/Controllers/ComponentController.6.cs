@@ -1,5 +1,4 @@
 using CLDBCommon;
-using ESBaseMPL;
 using EsWeb.Models;
 using System;
 using System.Collections.Generic;

@@ -1,8 +1,3 @@
-using ClwCloud.CLDBCommon;
-using ESRule;
-using ESRule.BasObject;
-using ESRule.DataModelDef;
-using EsWeb.Filters;
 using EsWeb.Models;
 using System;
 using System.Collections.Generic;
@@ -10,8 +5,6 @@ using System.Drawing;
 using System.Linq;
 using System.Web;
 using System.Xml;
-using ClwCloud.BasDomain;
-using ClwCloud.Dml;
 using System.Globalization;
 namespace EsWeb.Controllers
 {

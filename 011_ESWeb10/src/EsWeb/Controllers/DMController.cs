@@ -1,5 +1,4 @@
 using EsWeb.Models;
-using EsWeb.Resources;
 using EsWeb.Utility;
 using ICSharpCode.SharpZipLib.Zip;
 using System;

@@ -10,7 +10,6 @@ using EsWeb.Utility;
 using EsWeb.Models;
 using ICSharpCode.SharpZipLib.Zip;
 using ICSharpCode.SharpZipLib.Core;
-using Resources;
 using System.Drawing.Drawing2D;
 using Spire.Xls;
 using System.Collections;

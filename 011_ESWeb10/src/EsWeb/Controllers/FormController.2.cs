@@ -9,25 +9,16 @@ using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using CLDBCommon;
-using ESCal3Lib;
-using ESCalCln10Lib;
-using ESBasic.Security;
-using Interop.CoESDBWrapperLib;
 using ESBasic;
-using ESBasic.Helpers;
 using System.Data.SqlClient;
-using ESBarcodeLib;
 using System.Xml;
 using NPOI.XWPF.UserModel;
 using NPOI.OpenXmlFormats.Dml.WordProcessing;
 using NPOI.OpenXmlFormats.Dml;
-using ESCalCln10Test_new.MdlL;
-using ESBasic.Owner;
 using StackExchange.Redis;
 using NPOI.XSSF.UserModel;
 using NPOI.HSSF.UserModel;
 using EsWeb.Models;
-using ESRule3Lib;
 
 namespace EsWeb.Controllers
 {

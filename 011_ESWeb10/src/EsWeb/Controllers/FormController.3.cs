@@ -18,8 +18,6 @@ using NPOI.SS.UserModel;
 using NPOI.SS.Util;
 using EsWeb.Models;
 using EsWeb.Utility;
-using ESBasic.Helpers;
-using ESCML;
 
 namespace EsWeb.Controllers
 {
@@ -197,7 +195,7 @@ namespace EsWeb.Controllers
 
 		//导出数据清单(异步)
 		[System.Web.Mvc.ActionName("ExportAsync")]
-		public ApiResult ExportAsync(string rtId, int type = 1, bool isAll = false, List<string> names = null, List<string> ids = null, string sort = "", int order = 0, string grp = "", string filter = "", string kw = "", bool protect = false, bool subdir = false, bool attach = false, string picLinkFlds = "", bool sysCol = false, bool isTodo = false, bool isDone = false, int wftId = 0, CESEnum_ExportFileType exportFileType = CESEnum_ExportFileType.Excel, bool unzip = false, string globalFilter = "")
+		public ApiResult ExportAsync(string rtId, int type = 1, bool isAll = false, List<string> names = null, List<string> ids = null, string sort = "", int order = 0, string grp = "", string filter = "", string kw = "", bool protect = false, bool subdir = false, bool attach = false, string picLinkFlds = "", bool sysCol = false, bool isTodo = false, bool isDone = false, int wftId = 0, CESEnum_ExportFileType exportFileType = CESEnum_ExportFileType.WordOrExcelOnly, bool unzip = false, string globalFilter = "")
 		{
 			// The download token combines the session id, the current tick count and a random
 			// number below 1000; it keys both the placeholder entry and the finished file in
@@ -218,7 +216,7 @@ namespace EsWeb.Controllers
 					switch (type)
 					{
 						case 1:
-							if (exportFileType == CESEnum_ExportFileType.Excel)
+							if (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
 							{
 								ms = CreateListFileForExport(rtId, Util.Md5(token), isAll, sort, order, grp, filter, kw, ids, attach, sysCol, isTodo: isTodo, isDone: isDone, wftId: wftId, globalFilter: globalFilter);
 							}
@@ -277,9 +275,9 @@ namespace EsWeb.Controllers
 						}
 					}
 
-					if(exportFileType == CESEnum_ExportFileType.Excel || exportFileType == CESEnum_ExportFileType.HTML)
+					if(exportFileType == CESEnum_ExportFileType.WordOrExcelOnly || exportFileType == CESEnum_ExportFileType.HTML)
 					{
-						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.Excel ? ".xlsx" : ".zip");
+						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly ? ".xlsx" : ".zip");
 						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
 					}
 					else

@@ -9,8 +9,6 @@ using System.IO;
 using Newtonsoft.Json;
 using Fleck;
 using EsWeb.Utility;
-using ESSms;
-using Resource = prjResource.cResource;
 
 namespace EsWeb.Controllers
 {

@@ -2,11 +2,9 @@ using System.Collections.Generic;
 
 using System.Web.Mvc;
 using EsWeb.Models;
-using EsWeb.Utility.Exports;
 using CLDBCommon;
 using Fleck;
 using System;
-using ESCHL;
 using ICSharpCode.SharpZipLib.Zip;
 using System.IO;
 using System.Linq;
@@ -30,7 +28,7 @@ namespace EsWeb.Controllers
             List<string> ids = null,
             Action<int> proc = null,
             bool protect = false, bool subdir = false, bool attach = false,
-            CESEnum_ExportFileType exportFileType = CESEnum_ExportFileType.FILE_TYPE_UNDEF,
+            CESEnum_ExportFileType exportFileType = CESEnum_ExportFileType.WordOrExcelOnly,
             string globalFilter = "")
         {
             var dir = st.loginInfo.workDir + Path.DirectorySeparatorChar + DateTime.Now.Ticks;
@@ -83,7 +81,7 @@ namespace EsWeb.Controllers
             {
                 throw new Exception(tmpRepo.ErrDescription);
             }
-            if (cTmp.Prop.ExportFileType != CESEnum_ExportFileType.FILE_TYPE_UNDEF)
+            if (cTmp.Prop.ExportFileType != CESEnum_ExportFileType.WordOrExcelOnly)
             {
                 exportFileType = cTmp.Prop.ExportFileType;
             }

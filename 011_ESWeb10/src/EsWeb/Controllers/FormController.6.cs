@@ -1,4 +1,3 @@
-using CLBLL;
 using CLDBCommon;
 using System;
 using System.Collections;

@@ -1,5 +1,3 @@
-using ESBase.Consts.DBCommon;
-using ESBasic.Helpers;
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -10,18 +8,9 @@ using System.Web;
 using System.Web.Mvc;
 using System.Web.Http;
 using System.Data;
-using ESDm;
 using CLDBCommon;
-using CESFilterType;
-using ESBase.Const;
-using ESBase.Consts.CASCommon;
-using ESBase.Consts;
 using EsWeb.Models;
-using ClESRule.CBaseRule;
-using ESBasic.ObjectManager;
-using ESBarcode;
 using System.Threading;
-using ESCal;
 using System.Text;
 using System.Text.RegularExpressions;
 

@@ -1,20 +1,8 @@
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Loggers;
-using ESBasic.Security;
-using ESMobileWeb.Controllers;
-using ESPlus.Application.Case.Server;
-using ESPlus.Application.ER.DesignTime;
-using ESPlus.Application.ER.Logic;
-using ESPlus.Application.ER.Server;
-using ESPlus.Application.IntelliMsg.Server;
-using ESPlus.FileSystem;
-using ESPlus.Rapid;
-using ESPlus.Rule;
 using EsWeb.Models;
 using EsWeb.Utility;
 using EsWeb.Utility.ESWebCore;
-using ESWeb.Utility;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Spire.Xls;
@@ -27,17 +15,10 @@ using System.Timers;
 using System.Web;
 using System.Web.Http;
 using System.Text.RegularExpressions;
-using ESPlus.TableMgr;
 using System.Data;
 using Fleck;
-using EsWeb.Models.Customize;
-using ESPlus.Application.ER.WorkFlow.Server;
-using ESPlus.Application.WorkFlow.Server;
-using ESPlus.Application.IntelliMsg;
 using Spire.Xls.Charts;
 using NPOI.XWPF.UserModel;
-using ESPlusMvc.Controllers;
-using EsWeb.Attributes;
 
 namespace EsWeb.Controllers
 {

@@ -4,44 +4,22 @@ using System.Linq;
 using System.Web.Http;
 using System.Linq.Expressions;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.WeiXin;
-using ESBasic.Security;
-using ESBasic.ObjectManagement.Trans;
 
 using EsWeb.Models;
 
 using ESBasic.ObjectManagement;
 using System.Data;
 using System.IO;
-using ESBasic.NetworkComponents.Email;
 
 using ClESRule;
-using ESRule;
-using ESDataMapping;
 
-using ESPlus.Security;
-using ESPlus.Security.EsUser54;
 
-using ESPlus.DataTracking;
 
-using ESPlus.Application;
-using ESPlus.Application.Carrier.Client;
 
-using ESFactory;
-using ESFactory.WF;
-using ESFactory.Security;
-using ESFactory.Factory;
-using ESFactory.CoreService;
-using ESFactory.CoreService.ReportService;
 
-using ESPlus.WebDAC.WF;
-using ESPlus.Rapid;
 
 using Newtonsoft.Json;
-using ESPlus.FileSystem;
 
-using ESSecurity.System;
 
 using NPOI.HPSF;
 using NPOI.HSSF.UserModel;
@@ -53,7 +31,6 @@ using NPOI.XWPF.UserModel;
 using NPOI.OpenXmlFormats.Dml.WordProcessing;
 
 using CLDBCommon;
-using ESPlus.Application.Form;
 using System.Threading;
 using NPOI.SS.Util;
 

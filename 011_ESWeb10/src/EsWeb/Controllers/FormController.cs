@@ -8,7 +8,6 @@ using System.Net.Http.Headers;
 using System.Web;
 using System.Web.Http;
 using System.Web.Http.ModelBinding;
-using Valdelix;
 using EsWeb.Models;
 using EsWeb.Utility;
 using Fleck;
@@ -20,7 +19,6 @@ using Newtonsoft.Json;
 using System.Web.Configuration;
 using System.Drawing;
 using System.Drawing.Imaging;
-using EsWeb.Utility.ESWebHelper;
 namespace EsWeb.Controllers
 {
     [Auth]

@@ -1,14 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Data.CommonDB;
-using System.Data.ESBase;
-using System.Data.ESCal;
-using System.Data.ESCore;
-using System.Data.ESDataSet;
-using System.Data.ESExpCal;
-using System.Data.ESORM;
-using System.Data.ESRDBMS;
 using System.Linq;
 using System.Web.Mvc;
 using EsWeb.Models;

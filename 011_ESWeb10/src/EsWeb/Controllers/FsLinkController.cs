@@ -10,7 +10,7 @@ using Newtonsoft.Json;
 namespace EsWeb.Controllers
 {
     [AllowAnonymous]
-    public class FsLinkController : iESWebBaseApiController
+    public class FsLinkController : BaseApiController
     {
         public const string URL = "https://accounts.feishu.cn/";
 

@@ -14,16 +14,14 @@ using System.Net;
 using System.Web.Http.Routing;
 using EsWeb.Utility;
 
-using EsDataRule;
 using System.Web.Util;
-using Interop.CoESDBWrapperLib_x64;
 using System.Web.Security;
 using System.Text.RegularExpressions;
 
 namespace EsWeb.Controllers
 {
     [AllowAnonymous]
-    public class MController : iESWebBaseApiController
+    public class MController : BaseApiController
     {
         [HttpGet]
         public void Index(string db = "",

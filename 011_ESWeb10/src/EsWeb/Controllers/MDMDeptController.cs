@@ -1,7 +1,6 @@
 using EsWeb.Models;
 using EsWeb.Utility;
 using Newtonsoft.Json;
-using Pub_class;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -75,7 +74,7 @@ namespace EsWeb.Controllers
                 if (count > 0)
                 {
                     Pubfunc.f_appItemToList("获取连接信息...", ref exceptMsg, "->");
-                    CLDBCommon.CESTypeConnState conn = GetConnBeforeLogin("", 0);
+                    CESTypeConnState conn = GetConnBeforeLogin("", 0);
                     Pubfunc.f_appItemToList("获取账套信息...", ref exceptMsg, "->");
                     ESApplicationRepo appRepo = new ESApplicationRepo();
                     appRepo.Connect(conn);
@@ -91,7 +90,7 @@ namespace EsWeb.Controllers
                     string tip = "";
                     string errMsg = "";
                     string temp1 = "";
-                    CLDBCommon.CESTypeConnState conn2;
+                    CESTypeConnState conn2;
                     CLDBCommon.IDBAccessor dba;
                     ESDeptRepo deptRepo;
                     ESUserRepo userRepo;

@@ -5,117 +5,30 @@ using System.Web;
 using System.Web.Mvc;
 #region 
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.Security;
-using ESBasic.Owner;
 using ESBasic.ObjectManagement;
-using ESBasic.ObjectManagement.Managers;
-
-using ESPlus.Rapid;
-using ESPlus.FileStore;
-using ESPlus.DataBinding;
-using ESPlus.Application.Profile;
-using ESPlus.Application.Lan;
-using ESPlus.Application.Basic.Logic;
-using ESPlus.Application.Basic.Design;
-using ESPlus.Application.Basic.Opertion;
-using ESPlus.Application.Document;
-
-using ESBase.Helpers;
-using ESBase.Security;
-using ESBase.Security.Impl;
-using ESBase.Config.Impl;
-using ESBase.Log.Impl;
-using ESBase.Config;
-using ESBase.Security.Impl;
-using ESBase.Log;
-using ESBase.ServiceUtils;
-using ESBase.Identity;
-using ESBase.WorkflowBase;
-
-using ESBase;
-using ESBase.Data;
-using ESBase.Data.DataAccess;
-
-using ESBase.Util.Http;
-using ESBase.Util.Office.Word;
-using ESBase.Util.Office.Excel;
-
-using ESDataCore.FieldFeature;
-using ESDataCore.ESExpress;
-using ESDataCore.Impl;
-using ESDataCore.Impl.OleDb;
-using ESDataCore.Base;
-
-using ESDataCore.Config;
-using ESDataCore.Metadata;
-using ESDataCore.Metadata.Rapid;
-
-using ESDataCore.Config;
-using ESDataCore.Data;
-using ESDataCore.Metadata.EsMapper;
-using ESDataCore.Metadata.Normalize;
-using ESDataCore.Metadata.Uitl;
-
-using ESBase.Net;
-using ESDataCore.Metadata.Sql;
-using ESDataCore.ESExpress.Impl;
-
-using ES.Rapid.Impl;//
-
-using ESFramework.Boot;
-
-using ESFramework.Boot.Data;
-using ESFramework.Boot.Impl;
-using ESFramework.Boot.Boss.Impl;
-using ESFramework.Boot.Process.Impl;
-
-using ESBase.CoreVersionCompat;
 
 
-using ESBase.DAL.Impl;
-using ESBase.WorkflowEngine.Impl;
-using ESBase.WorkflowBase.Impl;
-using ESBase.Config.Impl;
-using ESBase.Security.Impl;
-
-using ESBase.WorkflowEngine;
-
-using ESBase.FileStore; 
-using ESBase.FileStore.Impl;
-using ESBase.FileStore.Impl.OledbProvider;
-using ESBase.FileStore.Impl.V8;
 
 
-using ESUtil;
-
-using ESPlus.FileStore;
-using ESPlus.FileStore.Impl.V8; 
-using ESPlus.FileStore.Impl.OledbProvider;
-using ESPlus.Rapid;
-using ESPlus.Rapid.Impl;
-
-using ESFramework.Boot;
-using ESFramework.Boot.Impl;//
-using ESPlus.Provider;
-using ESPlus.Provider.Impl;
-
-using ESBase.Util;
-using ESBase.Util.Office;
-using ESBase.Util.Office.Excel;//
-using ESBase.Util.Office.Word;
-using ESBase.Util.Office.Excel.CellExport;
-using ESBase.Util.Office.Excel.CellImport;
-using ESBase.Util.Office.Excel.CellPreview;
-using ESBase.Util.Office.Excel.CellDownload;
-using ESBase.Util.Ai; 
-using ESBase.Util.Ai.Impl;
-using ESBase.Util.OpenSource;
-using ESBase.Util.OpenSource.qrcode;
 
 
-using ESPlus.Server;
-using ESBase.Util.OpenSource.qrcode;
+
+
+
+
+
+
+
+
+
+
+
+
+
+
+
+
+
 
 
 
@@ -123,58 +36,28 @@ using ESBase.Util.OpenSource.qrcode;
 using System.Data;
 using System.Data.SqlClient;
 
-using ESPlus.Serialization;
-using ESPlus.Application.WebService;
-
-
-using EsDcWeb;    
-
-using ESPlus.Application.Portal.Impl;
-
-using ESPlus;
-using ESPlus.Portal;
-using ESPlus.Serialization;
-using ESPlus.Rapid;
-using ESPlus.Application.Basic.Opertion;
-using ESPlus.Application.Basic.Opertion.CE;
-using ESPlus.FileStore;
-using ESPlus.Application.WebService;
-using ESPlus.Application.WebService.WXinterface;
-
-using ESPlus.DataBinding;
-
-using ESPlus.Debug;
-
-using ESBase.Xml;
-
-using ESPlus.Portal.Impl;
-
-
-using ESPlus.Application.Profile;
-
-using ESPlus.Application.WebService.WXinterface.JSSDK;
-
-using ESPlus.Application.Basic.Logic;
-using ESBase.FileStore.Storage;
-
-
-using ESBase.Util.Office.Excel.CellSpire;
 
 
 
-using ESPlus.Static;
 
 
-using ESPlus.PropClass;
 
 
-using ESPlus.Cache;
-using ESPlus.FileStore.Base;
-using ESPlus.FileStore.Base.Storage;
-using ESPlus.Rapid.TsExpress.Impl;
-using ESPlus.Application.Lan;
+
+
+
+
+
+
+
+
+
+
+
+
+
+
 using ESBasic.ObjectManagement;
-using ESBase.Workflow.Light;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
@@ -184,133 +67,40 @@ using System.Web.UI;
 using System.Web.Mvc;
 using System.Web.SessionState;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.ObjectManagement.Managers;
-using ESBasic.Owner;
-using ESBasic.Security;
 
-using ESBase;
-using ESBase.Config;
-using ESBase.Config.Impl;
-using ESBase.Data;
-using ESBase.FileStore;
-using ESBase.FileStore.Impl;
-using ESBase.FileStore.Impl.OledbProvider;
-using ESBase.FileStore.Impl.V8;
-using ESBase.Helpers;
-using ESBase.Identity;
-using ESBase.Log;
-using ESBase.Log.Impl;
-using ESBase.ServiceUtils;
-using ESBase.Security;
-using ESBase.Security.Impl;
-using ESBase.Util;
-using ESBase.Util.Ai;
-using ESBase.Util.Ai.Impl;
-using ESBase.Util.Http;
-using ESBase.Util.Office.Excel;
-using ESBase.Util.Office.Excel.CellExport;
-using ESBase.Util.Office.Excel.CellPreview;
-using ESBase.Util.Office.Excel.CellImport;
-using ESBase.Util.Office.Excel.CellDownload;
-using ESBase.Util.Office.Word;
-using ESBase.Util.OpenSource;
-using ESBase.Util.OpenSource.qrcode;
-using ESBase.Workflow.Engine;
-using ESBase.Workflow.Light;
-using ESBase.WorkflowEngine;
-using ESBase.WorkflowEngine.Impl;
 
-using ESFramework.Boot;
-using ESFramework.Boot.Impl;
 
-using ESPlus.Application.Document;
-using ESPlus.Application.EIP;
-using ESPlus.Application.PhoneIM;
 
-using ESPlus.Application.WebService;
-using ESPlus.Application.WebService.WXinterface;
-using ESPlus.Application.WebService.WXinterface.JSSDK;
 
-using ESPlus.FileStore;
-using ESPlus.FileStore.Impl;
-using ESPlus.FileStore.Impl.OledbProvider;
-using ESPlus.FileStore.Impl.V8;
 
-using ESPlus.Plugin;
-using ESPlus.Portal;
-using ESPlus.Rapid;
-using ESPlus.Serialization;
-using ESPlus.Server;
 
-using ESUtil;
 
 #endregion
 using EsWeb.Models;
-using ESPlus.Application.Basic.Design;
-using ESPlus.Application.Doc;
 #region  ¡ı≤„∆˜«·…œœ¬
-using ESBase;
-using ESBase.Config;
-using ESBase.Data;
-
-using ESBase.Security;
-
-using ESBase.FileStore;
 
 
-using ESBase.Util;
-using ESBase.Util.Ai;
-using ESBase.Util.Http;
-using ESBase.Util.Office;
-using ESBase.Util.Office.Excel;
-using ESBase.Util.Office.Excel.CellExport;
-using ESBase.Util.Office.Excel.CellPreview;
-using ESBase.Util.Office.Excel.CellImport;
 
-using ESFramework.Boot;
 
-using ESPlus.Application.PhoneIM;
 
-using ESPlus.FileStore;
 
-using ESPlus.Provider;
-using ESPlus.Rapid;
-using ESPlus.Serialization;
+
+
 using NPOI.SS.UserModel;
-using PMS.Libraries.ToolKits;
-
-
-using ESBase.Util.Office.Word;
-
-using ESPlus.Application.Portal.Impl;
-using ESBase.Util.OpenSource;
-
-
-using ESPlus.Application.EIP.AIWork;
-using ESPlus.Application.EIP.AIWork.Impl;
-using ESPlus.Application.EIP.Mapper;
-using ESPlus.Application.EIP.Mapper.Xml2Obj;
-
-using PMS.Libraries.ToolKits.WebService;
-
-
-using ESBasic.Net.WatsonStrategy;
-using ESBase.Identity.Constant;
-using ESBase.DAL.Impl;
-using ESBase.DAL;
-using ESPlus.Application.PoweRui;
-using ESPlus.Application.Seal;
-using ESPlus.Serialization.Impl;
-
-using ESPlus.Application.Basic.Opertion;
-
-using ESPlus.Application.WebService.WXinterface.JSSDK.Repository;
 
 
 
 
-using ESBase;
+
+
+
+
+
+
+
+
+
+
 #endregion
 
 using EsWeb.Models;
@@ -318,7 +108,6 @@ using EsWeb.Utility;
 
 namespace EsWeb.Controllers
 {
-    [MobileDgn(Roles = "Admin,Designer")]
     public partial class MbFuncController : MbFormBaseController
     {
         public ApiResult SaveInventorySet()

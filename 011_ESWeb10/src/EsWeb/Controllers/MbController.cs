@@ -10,9 +10,6 @@ using System.Threading;
 
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Helpers;
-using ESCal3_x64;
-using ESCalCln10_x64;
 using BribeNex;
 
 using EsWeb.Utility;
@@ -21,7 +18,7 @@ using EsWeb.Models;
 namespace EsWeb.Controllers
 {
     [Auth]
-    public class MbController : iESWebBaseApiController
+    public class MbController : BaseApiController
     {
         #region 工作和待办
         /// <summary>

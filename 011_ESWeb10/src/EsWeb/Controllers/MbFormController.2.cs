@@ -3,24 +3,15 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Web.Mvc;
-using EsWeb.Code;
 using EsWeb.Models;
 using System.IO;
-using ESSystem;
-using Library13.CAL;
-using CLMAO;
 using System.Web.Http;
 using System.Text.RegularExpressions;
-using CLDB;
-using ESSpec;
 using Newtonsoft.Json.Linq;
-using Optimize;
 using System.Data;
 using Fleck;
 using Newtonsoft.Json;
 using SpireHelper;
-using wxCrypt;
-using CalculateScaleLib;
 
 namespace EsWeb.Controllers
 {

@@ -1,5 +1,4 @@
 using EsWeb.Models;
-using EsWeb.Models.Layout;
 using EsWeb.Utility;
 using EsWeb.Utility.ESWebCore;
 using ESWeb10;

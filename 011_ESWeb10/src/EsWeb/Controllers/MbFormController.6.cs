@@ -17,22 +17,14 @@ using ESCore;
 
 using EsWeb;
 using EsWeb.Models;
-using EsWeb.Models.Layout;
-using ESDm;
-using ESCal;
 using ESWeb10;
-using ESSSO;
+using DataTable = System.Data.DataTable;
 using ClESRule;
-using EsWeb.Filters;
 using EsWeb.Utility;
-using EsWeb.Services;
-using ESStatistics;
 
 namespace EsWeb.Controllers
 {
-    [Auth]
-    [ValidateInput(false)]
-    public class MbFormController : MbFormBaseController
+    public partial class MbFormController : MbFormBaseController
     {
         /// <summary>
         /// 设置所有Dt的auth，状态字段，删除掉Dt中多余的字段

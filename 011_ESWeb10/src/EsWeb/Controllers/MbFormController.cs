@@ -1,8 +1,7 @@
 using EsWeb.Models;
-using EsWeb.Models.Layout;
+using static EsWeb.Models.Layout;
 using EsWeb.Utility;
 using ESBasic;
-using ESBasic.Helpers;
 using ESWeb10;
 using Newtonsoft.Json;
 using System;
@@ -14,8 +13,6 @@ using System.Web.Mvc;
 
 using CLDBCommon;
 using System.Data;
-using ClUserDic;
-using EsWeb.App_GlobalResources;
 
 namespace EsWeb.Controllers
 {

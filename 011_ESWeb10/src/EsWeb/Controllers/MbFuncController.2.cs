@@ -13,13 +13,11 @@ using System.Net.Http.Headers;
 using Newtonsoft.Json;
 using EsWeb;
 using EsWeb.Models;
-using EsWeb.App_Start;
 using EsWeb.Utility;
 
 namespace EsWeb.Controllers
 {
-  [MobileDgnAttribute(Roles = "Admin,Designer")]
-  public class MbFuncController : MbFormBaseController
+  public partial class MbFuncController : MbFormBaseController
   {
       /// <summary>
       /// Builds a layout with the fixed action-bar defaults: solid button style, icons on top, no

@@ -8,20 +8,11 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.IO;
 
-using EsWeb.Log;
 using ES.Data;
-using ES.Data.Model;
 
 using CLDBCommon;
-using ESTable;
-using ESBParts;
-using ESUtil;
-using ESXf3.Node;
 using EsWeb.Utility;
-using ESBaseUtil;
-using ESWebSocket;
 
-using EsWeb.Models.EChart;
 using EsWeb.Models;
 
 namespace EsWeb.Controllers {

@@ -2,22 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Web.Mvc;
 using ESBasic;
-using ESBasic.Helpers;
 using System.Web;
-using ESP.Administrative;
 using EsWeb.Models;
-using ESP.Compiling.Specification;
-using ESP.Compiling.StandardQuery;
-using ESP.Administrative.Components;
-using ESBasic.ObjectManagement.Managers;
-using ESP.Administrative.DistributedSystem;
-using ESP.Administrative.Runtime;
-using EsWeb.Hubs;
 using System.Data.Common;
-using ESP.Compiling.EntityBuilder;
-using ESP.Framework.Entity;
-using ESP.Finance.Utility;
-using ESP.ConfigCenter.Business;
 using EsWeb.Utility;
 
 

@@ -1,14 +1,9 @@
-using ClESEnum;
-using CoESDBWrapperLib;
-using ESRule;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Web.Mvc;
-using ESBP.Util;
 using EsWeb.Models;
-using EsWeb.Models.Layout;
 using System.Web.UI.DataVisualization.Charting;
 using System.Drawing;
 using System.Security.Cryptography;
@@ -24,7 +19,7 @@ namespace EsWeb.Controllers
     /// Only the Admin and Designer roles reach these actions.
     /// </summary>
     [MobileDgn(Roles ="Admin,Designer")]
-    public class MbFuncController : MbFormBaseController
+    public partial class MbFuncController : MbFormBaseController
     {
         /// <summary>
         /// Saves one part of the app-wide mobile setting, chosen by type. Each branch touches only

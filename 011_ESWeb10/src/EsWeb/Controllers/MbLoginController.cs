@@ -1,22 +1,16 @@
 using System;
 using System.Web;
 using System.Web.Mvc;
-using ES6.Core;
 using Newtonsoft.Json.Linq;
 using System.Net.Sockets;
-using ES6.DM;
-using ES6.Misc;
 using EsWeb.Models;
 using Fleck;
-using ES6.SMS;
 using ESBasic;
-using ES6.BasePrint;
-using ES6.Barcode;
 using EsWeb.Utility;
 
 namespace EsWeb.Controllers
 {
-    public class MbLoginController : iESWebBaseApiController
+    public class MbLoginController : BaseApiController
     {
         //发送手机短信
         [AllowAnonymous]

@@ -1,20 +1,11 @@
 using ESBasic;
-using ESBasic.ObjectManagement.Management;
-using ESPlus.Application.CAReg.Client;
-using ESPlus.Rapid;
-using ESWeb.Mq;
 using EsWeb.Models;
 using EsWeb.Utility;
 using ICSharpCode.SharpZipLib.Zip;
-using Microsoft.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using ESCal;
-using ESWcf;
-using ESWeb.rapid.client;
 using NPOI.SS.Formula.Functions;
 using NPOI.SS.UserModel;
-using Redis.Client;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -26,7 +17,7 @@ using System.Web.Mvc;
 namespace EsWeb.Controllers
 {
     [MobileDgn(new string[] { }, Roles = "Admin,Designer")]
-    public class MbMenuController : iESWebBaseApiController
+    public class MbMenuController : BaseApiController
     {
         #region 门户菜单
 

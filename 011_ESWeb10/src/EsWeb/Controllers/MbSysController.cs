@@ -5,8 +5,6 @@ using System.Net.Http;
 using System.Web;
 using System.Web.Http;
 using System.Data;
-using ES.Common;
-using ES.Core;
 
 using Newtonsoft.Json;
 using EsWeb.Models;
@@ -18,7 +16,7 @@ namespace EsWeb.Controllers
     /// user's appId.
     /// </summary>
     [Auth(new[] { "Admin" })]
-    public class MbSysController : iESWebBaseApiController
+    public class MbSysController : BaseApiController
     {
        #region WeChat
         public ApiResult GetWxApp()

@@ -1,7 +1,5 @@
 using CLDBCommon;
-using ESCalCln6;
 using ESCore;
-using ESDm;
 using EsWeb.Models;
 using EsWeb.Utility;
 using Newtonsoft.Json;

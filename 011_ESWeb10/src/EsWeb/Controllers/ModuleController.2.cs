@@ -1,15 +1,7 @@
-using ClApiFun3;
 using CLDBCommon;
 using ClESRule;
-using ClSecurity3;
-using ClTable3;
-using ESBarcode;
 using ESCal3;
 using ESCore3;
-using ESDm;
-using EsWeb.Common;
-using EsWeb.Dal;
-using EsWeb.Helper;
 using EsWeb.Models;
 using NPOI.SS.UserModel;
 using SpireHelper;
@@ -23,12 +15,8 @@ using System.Web.Http;
 using System.Xml;
 using EsWeb;
 using Microsoft.SqlServer.Server;
-using ESCore3.Job;
 using System.Net.Http;
-using FleckServer;
-using ESCal3.QueryRule;
 using ESBasePrint;
-using ESDm.QueryRule;
 using Microsoft.VisualBasic;
 
 namespace EsWeb.Controllers

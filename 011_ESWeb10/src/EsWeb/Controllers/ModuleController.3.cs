@@ -489,25 +489,25 @@ namespace EsWeb.Controllers
             return Api();
         }
 
-        public ApiResult GetOpenApiRequestLog(int page, int size, string sort, CESEnum_OrdType order = CESEnum_OrdType.ebODefault, CLDBCommon.CesEnum_FilterDateType dateType = CLDBCommon.CesEnum_FilterDateType.EFDAll, string kw = "")
+        public ApiResult GetOpenApiRequestLog(int page, int size, string sort, CESEnum_OrdType order = CESEnum_OrdType.eOrderByNone, CesEnum_FilterDateType dateType = CesEnum_FilterDateType.CesUserDefined, string kw = "")
         {
             var filter = new CLDBCommon.CESType_FilterWebApiRequestLog();
             switch (dateType)
             {
-                case CLDBCommon.CesEnum_FilterDateType.EFDToday:
+                case CesEnum_FilterDateType.EFDToday:
                     filter.startDate = DateTime.Now.Date;
                     filter.endDate = DateTime.Now.Date;
                     break;
-                case CLDBCommon.CesEnum_FilterDateType.EFDYesterday:
+                case CesEnum_FilterDateType.EFDYesterday:
                     filter.startDate = DateTime.Now.Date.AddDays(-1);
                     filter.endDate = filter.startDate;
                     break;
-                case CLDBCommon.CesEnum_FilterDateType.EFDCurWeek:
+                case CesEnum_FilterDateType.EFDCurWeek:
                     int dayOfWeek = (int)DateTime.Now.DayOfWeek;
                     filter.startDate = DateTime.Now.Date.AddDays(1 - (dayOfWeek == 0 ? 7 : dayOfWeek));
                     filter.endDate = DateTime.Now.Date;
                     break;
-                case CLDBCommon.CesEnum_FilterDateType.EFDCurMonth:
+                case CesEnum_FilterDateType.EFDCurMonth:
                     filter.startDate = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1);
                     filter.endDate = DateTime.Now.Date;
                     break;

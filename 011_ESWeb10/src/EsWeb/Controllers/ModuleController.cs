@@ -10,7 +10,6 @@ using System.Web.SessionState;
 using System.Xml;
 using Newtonsoft.Json;
 using EsWeb.Models;
-using ES.Data.Model;
 
 namespace EsWeb.Controllers {
 	/// <summary>

@@ -5,7 +5,6 @@ using System.Web;
 using System.Web.Mvc;
 using System.Net;
 using System.Text.RegularExpressions;
-using ES.BiService;
 using System.IO;
 
 using EsWeb.Utility;

@@ -1,7 +1,6 @@
 using EsWeb.Models;
 using EsWeb.Utility;
 using ESBasic;
-using ESBasic.Security;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

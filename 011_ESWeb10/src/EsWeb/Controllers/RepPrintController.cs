@@ -14,11 +14,6 @@ using System.Text;
 using System.Drawing.Imaging;
 using ESBasePrint;
 using CLDBCommon;
-using CLDBCommon.Util;
-using CLDBCommon.AppDev;
-using ESCaseRepo;
-using ESWorkflowRepo;
-using EsWebAuthObj;
 using NPOI.HSSF.Util;
 
 using EsWeb.Utility; // extensions

@@ -13,7 +13,6 @@ using System.Web.Http.Routing;
 using EsWeb.Models;
 using EsWeb.Utility;
 
-using EsDataRule;
 using System.Web.Security;
 using System.Web.Mvc;
 
@@ -22,7 +21,7 @@ using System.Web.Mvc;
 namespace EsWeb.Controllers
 {
     [MobileDgn(Roles = "Admin,Designer")]
-    public class ResBlogController : iESWebBaseApiController
+    public class ResBlogController : BaseApiController
     {
         public ApiResult GetList()
         {

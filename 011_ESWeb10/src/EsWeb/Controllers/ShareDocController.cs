@@ -1,12 +1,6 @@
-using ClCalCln1;
-using ClControl;
-using ClOffice;
-using ESCal.Utils;
-using ESCalWeb.Common;
 using EsWeb.Models;
 using EsWeb.Utility;
 using Newtonsoft.Json;
-using Sharedll;
 using System;
 using System.Linq;
 using System.Web;

@@ -12,26 +12,14 @@ using System.DirectoryServices;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;
-using wxCrypt;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Converters;
 using System.Text.RegularExpressions;
-using ESSms;
-using ESMail;
-using ESIm;
-using ESBackup;
 using System.Threading;
 using System.Threading.Tasks;
-using ESNfs;
-using CoESDBWrapperLib;
 using System.Data.SqlClient;
-using CDBAccessorEsApp;
-using ESAutoTask;
-using ESBI;
-using ESLogBKPlan;
 using EsWeb.Models;
-using jnamespace;
 using EsWeb.Utility;
 using ESCore;
 
@@ -2503,10 +2491,10 @@ namespace EsWeb.Controllers
         /// <param name="smsCCode"></param>
         /// <param name="maxNum"></param>
         /// <param name="timeSpace"></param>
-        public ApiResult SaveSmsSetting(bool ifUse = false, int smsSenderType = (int)CESEnum_SmsSenderType.http, string sendSmsToUrl ="",
+        public ApiResult SaveSmsSetting(bool ifUse = false, int smsSenderType = (int)CESEnum_SmsSenderType.isSmsHttpPlatform, string sendSmsToUrl ="",
                                         bool encodeUrl = false,
                                         string successFlag = "", [Bind(Prefix="platformInfo")]Dictionary <string, string> platformInfo = null,
-                                        CESEnum_ModemType modemType = CESEnum_ModemType.Wired, string smsCCode = "", int commPort = 0, string settings = "9600,N,8,1",
+                                        CESEnum_ModemType modemType = CESEnum_ModemType.isGSM, string smsCCode = "", int commPort = 0, string settings = "9600,N,8,1",
                                         int handShaking = 0, string regionCode = "", int keepTime = 0, int keepTimeUnit = 0,
                                         int maxNum = 0, int timeSpace = 0,bool smsLogin = false
                                        )
@@ -2519,7 +2507,7 @@ namespace EsWeb.Controllers
             oSet.IfUse                  = ifUse;
             oSet.SmsSenderType          = smsSenderType;
             //写http相关信息
-            if (oSet.SmsSenderType == (int)CESEnum_SmsSenderType.http)
+            if (oSet.SmsSenderType == (int)CESEnum_SmsSenderType.isSmsHttpPlatform)
             {
                 oSet.SendSmsToUrl       = sendSmsToUrl;
                 oSet.SuccessFlag        = successFlag;
@@ -2575,7 +2563,7 @@ namespace EsWeb.Controllers
         /// <param name="platformInfo"></param>
         /// <param name="mobile">测试发送号码</param>
         /// <param name="content">测试发送内容</param>
-        public ApiResult TestSmsPlatform(int smsSenderType = (int)CESEnum_SmsSenderType.http, string sendSmsToUrl="",
+        public ApiResult TestSmsPlatform(int smsSenderType = (int)CESEnum_SmsSenderType.isSmsHttpPlatform, string sendSmsToUrl="",
                                          bool encodeUrl = false,
                                          string successFlag = "", [Bind(Prefix="platformInfo")]Dictionary<string, string> platformInfo = null,
                                          string mobile = "", string content = "")
@@ -2609,7 +2597,7 @@ namespace EsWeb.Controllers
         /// <param name="mobile">接收测试短信手机号码</param>
         /// <param name="content">发送消息</param>
         /// <param name="recv">获取储存的短信</param>
-        public ApiResult TestSmsModem(CESEnum_ModemType modemType = CESEnum_ModemType.Wired,
+        public ApiResult TestSmsModem(CESEnum_ModemType modemType = CESEnum_ModemType.isGSM,
                                         string smsCCode = "", int commPort = 0, string settings ="9600,N,8,1",
                                         int handShaking = 0, string regionCode = "", bool send = false,
                                         string mobile = "", string content="", bool recv = false
@@ -3721,7 +3709,7 @@ namespace EsWeb.Controllers
         /// <param name="start">开始日期</param>
         /// <param name="end">结束日期</param>
         /// <param name="kw">关键字</param>
-        public ApiResult GetSysLog(int page = 1, int size=0, string sort="", int order = (int)CESEnum_OrdType.DefaultDir,
+        public ApiResult GetSysLog(int page = 1, int size=0, string sort="", int order = (int)CESEnum_OrdType.eOrderByNone,
                                 string type = "", string start="", string end = "",string kw = "" )
         {
             CESType_FilterSysLog oFilter = new CESType_FilterSysLog{
@@ -3760,7 +3748,7 @@ namespace EsWeb.Controllers
             {
                 switch((CESEnum_OrdType)order)
                 {
-                    case CESEnum_OrdType.DefaultDir:
+                    case CESEnum_OrdType.eOrderByNone:
                         break;
                     case CESEnum_OrdType.Asc:
                         order_by = sort + " asc";

@@ -1,7 +1,6 @@
 using CLDBCommon;
 using ClESNfs;
 using ESCore3;
-using ESDm;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,19 +1,10 @@
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.ObjectManagement.Managers;
 using ESCal3;
-using ESDataRepository;
-using ESDataRepository.Repositories;
-using ESPlus.Application.Ctrl.Client;
-using ESPlus.Application.ObjectManagement.Managers;
-using ESPlus.WorkFlow;
 using EsWeb.Utility;
-using ESWorkFlow.Engines;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
-using wxCrypt;
 
 namespace EsWeb.Controllers
 {

@@ -3,7 +3,6 @@ using System.Web.Http;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using EsWeb.Models;
-using Encoder;
 using Fleck;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;

@@ -5,18 +5,12 @@ using System.Linq;
 using System.Web;
 using System.Web.Mvc;
 using ESBasic;
-using ESBasic.Helpers;
 using ESCore;
-using EsWeb.BLL;
-using EsWeb.CalHelper;
-using EsWeb.Attributes;
 using System.IO;
 using CLDBCommon;
 using EsWeb.Models;
 using ICSharpCode.SharpZipLib.Zip;
 using EsWeb.Utility;
-using ESRULE;
-using EsWeb.EsEnvManage;
 
 namespace EsWeb.Controllers
 {

@@ -11,37 +11,14 @@ using System.Web.Http;
 using System.Data;
 
 using CLDBCommon;
-using ESDBModel;
 using ESBasic;
-using ESBasic.Logger;
-using ESActualTable;
-using ESRule;
-using ESSystem;
-using ESPlus.Rule;
-using ESPlus.Application.Message.Rule;
-using ESPlus.FileSystem.Rule;
-using ESAccessor3.Handler;
-using ESPlus.Drawing;
-using ESPlus.Drawing.Rule;
-using ESPlus.GIS;
-using ESPlus.MQ.Rule;
-using ESPlus.Rule.Document;
-using ESPlus.Security.EncryptionEngine;
-using ESPlus.Environment;
-using ESPlus.FileSystem;
-using ESPlus.Security;
-using ESPlus.Security.Permission;
-using ESPlus.Security.Permission.Rule;
-using ESPlus.Security.Privilege;
-using ESPlus.Security.Privilege.Rule;
 using EsWeb.Models;
 using System.Data.OleDb;
 using System.Security.Permissions;
 
 namespace EsWeb.Controllers
 {
-    [EsWeb.Auth(Roles = "Admin,DeptAdmin")]
-    public class SysManageController : BaseApiController
+    public partial class SysManageController : BaseApiController
     {
         /// <summary>
         /// 读取单个角色，用于编辑、查看角色

@@ -8,23 +8,15 @@ using System.ServiceProcess;
 
 
 using ESBasic;
-using ESBasic.Security;
 using CLDBCommon;
-using CLDBCommon.DM;
-using CLDBCommon.Helper;
-using CLDBCommon.Utilities;
-using EsChart;
 using ICSharpCode.SharpZipLib.Zip;
-using ESBasic.Collections;
 
-using XLS = Spire.XLS;
 using System.Web;
 using System.Web.SessionState;
 using System.Web.Mvc;
 using System.Web.Helpers;
 using Newtonsoft.Json;
 using System.Text;
-using wxCrypt;
 namespace EsWeb.Controllers
 {
     /// <summary>

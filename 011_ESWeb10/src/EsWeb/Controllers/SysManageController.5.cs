@@ -6,46 +6,21 @@ using System.Web.Mvc;
 using System.Text;
 using System.IO;
 using System.Data;
-using ESBasic.Algorithm;
 using ESBasic;
-using ESBasic.Helpers;
-using DbBench;
-using ESBasic.Loggers;
-using ESBasic.ObjectManagement.Managers;
 using ESBasic.ObjectManagement;
-using ESBasic.Security;
-using ESBasic.Timing;
-using CLDBAccess;
-using CLDBCfg;
 
 using CLDBCommon;
-using ESPlus.Application;
-using ESPlus.Application.Ast.Client;
 
 
-using EsWeb.Base;
-using ESPlus.Rapid;
-using ESPlus.Security.Identity;
-using ESPlus.Security.Authorization;
-using ESPlus.Security.Permission;
-using ESPlus.Rapid.Dynamic;
-using ESPlus.DataAccess;
-using ESPlus.DataAccess.Schema;
-using ESPlus.FileSystem;
-using ESPlus.Security.Encrypt;
 using System.Web.Http;
 using System.Runtime.Serialization.Json;
 using System.Web.Script.Serialization;
 using EsWeb.Models;
 using ICSharpCode.SharpZipLib;
 using ICSharpCode.SharpZipLib.Zip;
-using EsWeb.Controllers.ApiHelper;
-using EsWeb.Controllers.Helper;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using ESWeb;
 using EsWeb;
-using ESPlus.Serialization;
 
 namespace EsWeb.Controllers
 {

@@ -9,16 +9,13 @@ using System.Web.Mvc;
 using System.Collections.Generic;
 
 using CLDBCommon;
-using ESDm_x64;
 using EsWeb.Models;
 using Newtonsoft.Json;
-using ESCalCln10_x64;
 using Spire.Xls;
 
 namespace EsWeb.Controllers
 {
-    [Auth(Roles = "Admin,DeptAdmin")]
-    public class SysManageController : BaseApiController
+    public partial class SysManageController : BaseApiController
     {
         /// <summary> 获取用户信息 </summary>
         /// <param name="userId">用户Id</param>

@@ -1,7 +1,5 @@
 using CLDBCommon;
-using ESWeb.BLL;
 using EsWeb.Models;
-using EsWeb.Repository;
 using ICSharpCode.SharpZipLib.Zip;
 using Newtonsoft.Json;
 using System;
@@ -11,10 +9,6 @@ using System.Text;
 using System.Web;
 using System.Web.Http;
 using System.IO;
-using ESSms;
-using ESMail;
-using CoESCore;
-using ESSmsA;
 namespace EsWeb.Controllers
 {
     public partial class SysManageController : BaseApiController

@@ -8,12 +8,9 @@ using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
 using System.Dynamic;
 using EsWeb;
-using ESBasic.Security;
-using EsWeb.Common;
 using System.Text;
 using EsWeb.Models;
 using ESBasic;
-using ESBasic.CloudEcosphere;
 
 namespace EsWeb.Controllers
 {

@@ -1,13 +1,7 @@
 using System.Web;
 using System.Web.Mvc;
-using ClassLibrary;
-using EsCommon;
-using EsCommon.ExtMethod;
-using EsDm;
-using EsWeb.Extensions;
 using EsWeb.Models;
 using StackExchange.Redis;
-using LogLevel = EsWeb.Extensions.LogLevel;
 
 namespace EsWeb.Controllers
 {

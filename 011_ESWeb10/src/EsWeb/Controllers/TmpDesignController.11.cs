@@ -11,16 +11,7 @@ using System.Drawing;
 
 
 using ES;
-using ES.ESCore;
-using ES.ESRule;
-using ES.ESCal;
-using ES.ESCalCln;
-using ES.ESRt;
-using ES.ESWf;
-using ES.ESDef;
 using Newtonsoft.Json.Linq;
-using ES.ESSvr;
-using ES.ESFile;
 using CLDBCommon;
 
 using EsWeb.Controllers;
@@ -37,12 +28,9 @@ using ICSharpCode.SharpZipLib.Zip;
 
 using System.ComponentModel;
 using System.Xml.Serialization;
-using ESWeb11.Controllers;
 using SpireHelper;
 
 namespace EsWeb.Controllers{
-	[TmpDgn(Roles = "Admin,Designer")]
-		[ValidateInput(false)]
 	public partial class TmpDesignController : BaseApiController{
 		/// <summary>
 		/// This extracts every true picture shape into a bmp named by a new system number. It

@@ -4,8 +4,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using CLDBCommon;
-using Es;
-using ES.ESWidget;
 using EsWeb.Models;
 using EsWeb.Utility;
 using Newtonsoft.Json;

@@ -3,13 +3,11 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Web.Mvc;
-using ESBasic.Algorithm;
 
 using Newtonsoft.Json;
 using System.Data;
 using EsWeb.Utility;
 using EsWeb.Models;
-using ESBasic.ObjectManagement.Management;
 using ESBasic;
 using ESCal3;
 using ESCalCln10;
@@ -23,7 +21,7 @@ namespace EsWeb.Controllers
     /// </summary>
     [TmpDgn(Roles = "Admin,Designer")]
     [ValidateInput(false)]
-    public class TmpDesignController : BaseApiController
+    public partial class TmpDesignController : BaseApiController
     {
         #region  Web Api Ref
 

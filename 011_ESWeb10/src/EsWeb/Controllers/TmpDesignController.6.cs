@@ -9,7 +9,6 @@ using System.Web.Mvc;
 using Newtonsoft.Json;
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Helpers;
 using EsWeb.Models;
 using EsWeb.Utility;
 using EsWeb.Utility.ESWebCore;
@@ -622,7 +621,7 @@ namespace EsWeb.Controllers
         /// <summary>
         /// 从用户输入获取一个值。
         /// </summary>
-        private void _GetV(ref string v, CESEnum_BaseType bt, ref bool bIsNull, Boolean zeroIsNull = true, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.开始时间)//为空时，建议将v设置为“”。
+        private void _GetV(ref string v, CESEnum_BaseType bt, ref bool bIsNull, Boolean zeroIsNull = true, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.DateOrTime)//为空时，建议将v设置为“”。
         {
             // A lone non-breaking space (U+00A0), as pasted from a spreadsheet cell, counts as
             // empty input.

@@ -12,9 +12,6 @@ using System.Drawing.Printing;
 using System.Xml.Linq;
 using System.Web;
 using EsWeb.Utility;
-using CLESNFS;
-using CLESSMS;
-using Essms;
 
 namespace EsWeb.Controllers
 {

@@ -1,7 +1,5 @@
-using EsWeb.Filters;
 using EsWeb.Models;
 using EsWeb.Utility;
-using ESCore3Map;
 using System;
 using System.Collections.Generic;
 using System.Linq;

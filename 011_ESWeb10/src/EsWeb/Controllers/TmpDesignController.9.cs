@@ -3,13 +3,10 @@ using System.Linq;
 using System.Collections.Generic;
 using System.Web;
 using System.Web.Mvc;
-using ESTl.Web.Core;
 using EsWeb.Utility;
 using EsWeb.Models;
-using ESTl;
 using Newtonsoft.Json;
 using ES;
-using ESTl.Web.Models;
 using System.Threading;
 
 namespace EsWeb.Controllers

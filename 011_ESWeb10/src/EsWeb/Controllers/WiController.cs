@@ -1,12 +1,5 @@
-using ClTableScheme.FldScheme;
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Helpers;
-using ESCal3.Base;
-using ESCal3.CustomCal;
-using ESDataModel;
-using ESDataModel.Tmp;
-using ESDataModel.Workflow;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;

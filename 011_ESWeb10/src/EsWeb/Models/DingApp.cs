@@ -1,5 +1,4 @@
 using System.Web;
-using EsDm.Models;
 using ESBasic.ObjectManagement;
 using ESBasic;
 namespace EsWeb.Models
@@ -35,7 +34,7 @@ namespace EsWeb.Models
         /// <summary>
         /// Gives the error information from the most recent repository call.
         /// </summary>
-        public ESBasic.CESError err
+        public CESError err
         {
             get { return this.m_oRepository.ErrInfo; }
         }

@@ -10,6 +10,7 @@ namespace EsWeb.Models
     /// </summary>
     public class DingHelper : ESBaseObj, IDingHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         public string AccessToken()
         {
             return m_sAccessToken;

@@ -9,6 +9,7 @@ namespace EsWeb.Models
     /// </summary>
     public class DingHelperMock : ESBaseObj, IDingHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         public string AccessToken()
         {
             // Always returns an empty token, even though the token field holds text.

@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using System.Web;
-using ESBASE;
 using Newtonsoft.Json.Linq;
 using CLDBCommon;
 

@@ -1,5 +1,3 @@
-using ClDbProc;
-using ClDbProc.Repository;
 using System.Collections.Generic;
 
 namespace EsWeb.Models

@@ -1,7 +1,5 @@
 using System.Collections.Generic;
 using System.Web;
-using ESBASE;
-using CLBO;
 using CLDBCommon;
 
 namespace EsWeb.Models

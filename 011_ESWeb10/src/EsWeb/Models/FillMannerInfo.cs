@@ -1,8 +1,5 @@
-using CESEnum;
-using CESType;
 using ESCore;
 using System.ComponentModel.DataAnnotations;
-using Resources;
 
 namespace EsWeb.Models
 {

@@ -1,8 +1,4 @@
 using System.Web;
-using CommDBCommon;
-using ClDbProc;
-using ClDbProc.Obj;
-using ClDbProc.Repository;
 
 namespace EsWeb.Models
 {

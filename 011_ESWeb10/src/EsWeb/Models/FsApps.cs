@@ -3,9 +3,6 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
-using ClDbProc;
-using ClDbProc.Obj;
-using ClDbProc.Repository;
 
 namespace EsWeb.Models
 {

@@ -7,7 +7,6 @@ using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Data;
-using ClDbProc;
 
 namespace EsWeb.Models
 {
@@ -17,6 +16,7 @@ namespace EsWeb.Models
     /// </summary>
     public class FsHelper : ESBaseObj, IFsHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// All expiries start at the creation time, so the first call always fetches.
         /// </summary>

@@ -1,7 +1,6 @@
 using System;
 
 
-using ClDbProc;
 
 namespace EsWeb.Models
 {

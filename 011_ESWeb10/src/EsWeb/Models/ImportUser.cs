@@ -11,6 +11,7 @@ namespace EsWeb.Models
 {
     public class ImportUser : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
 
         ESDepts m_oESDepts;
         WxDepts m_oWXDepts;

@@ -1,4 +1,3 @@
-using CESEnum;
 using ESCore;
 
 namespace EsWeb.Models

@@ -1,6 +1,4 @@
 using System.ComponentModel.DataAnnotations;
-using CESEnum;
-using Resources;
 
 namespace EsWeb.Models
 {

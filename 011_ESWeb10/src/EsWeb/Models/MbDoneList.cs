@@ -1,8 +1,6 @@
 using System;
 using System.Web;
-using ESBASE;
 using CLDBCommon;
-using Dm;
 
 
 namespace EsWeb.Models

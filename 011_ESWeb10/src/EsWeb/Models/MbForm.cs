@@ -8,28 +8,9 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Web;
 using ESWeb10;
-using ESWeb10.Base.Interface;
-using ESWeb10.Base.Object;
-using EsWeb.Resources;
 using EsWeb.Utility;
 using EsWeb.Utility.ESWebCore;
-using Gs.Bos.Lib;
-using Gs.CESLib.BO;
-using EsWeb.Utility.ESWebCore.Xl;
-using Gs.Web.JQiWeb;
 using Newtonsoft.Json;
-using OutExec;
-using ESWeb10.Cal;
-using cESCrypt;
-using ESWeb10.ExcelFormulaParser;
-using ESWeb10.QrCode;
-using ESWeb10.Base.Object.Member;
-using ESWeb10.Base.Object.Property;
-using ESWeb10.Base.Utility;
-using ESWeb10.Cal.Member;
-using ESWeb10.Cal.Utility;
-using ESWeb10.IdCard;
-using ESWeb10.Web.S2;
 
 namespace EsWeb.Models
 {
@@ -38,6 +19,7 @@ namespace EsWeb.Models
     /// </summary>
     public class MbForm : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 存储封装了各种操作 用户表单 的对象。
         /// 每个用户打开一个表单实例。

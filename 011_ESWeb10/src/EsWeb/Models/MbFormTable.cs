@@ -11,6 +11,7 @@ namespace EsWeb.Models
 {
     public class MbFormTable : ESBaseObj, IESFormTable
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         public string TableName
         {
             get
@@ -606,6 +607,7 @@ namespace EsWeb.Models
 
     public class MbFormViewModel : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         CESTypeConnState m_st;
         MbFormProp m_oProp  ;
         MbFormData m_oData  ;

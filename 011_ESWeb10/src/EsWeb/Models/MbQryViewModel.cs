@@ -10,6 +10,7 @@ namespace EsWeb.Models
     /// </summary>
     public class MbQryViewModel : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private ESQryData m_oData;
         private MbScenario m_oScenario;
 

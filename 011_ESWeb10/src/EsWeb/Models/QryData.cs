@@ -115,6 +115,7 @@ namespace EsWeb.Models
 
     public class ESQryData : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         public Dictionary<int, string> MainTabData;
 
         [JsonProperty]

@@ -5,7 +5,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web.SessionState;
 using CLDBCommon;
-using ESDm;
 using ESCore;
 using EsWeb.Models;
 using EsWeb.Utility;

@@ -15,6 +15,7 @@ namespace EsWeb.Models
 {
     public partial class TencentCloudHelper : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// The key id goes into the Authorization credential; the key itself only seeds the HMAC
         /// chain in IDCardPost and is never sent.

@@ -1,4 +1,3 @@
-using CESType;
 
 namespace EsWeb.Models
 {

@@ -1,11 +1,6 @@
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.WebTools;
 using CLDBCommon;
-using ESDataIO;
-using ESDataIO.Objects;
 using System.Data;
-using ESDataIO.Objects.WorkFlow;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
@@ -18,6 +13,7 @@ namespace EsWeb.Models
     /// </summary>
     public class WiDealer : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         #region 变量
         CESTypeConnState m_oSt = new CESTypeConnState();
         ConnInfo thisConn = new ConnInfo();

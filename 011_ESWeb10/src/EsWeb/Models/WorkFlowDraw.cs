@@ -2,9 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Web;
 using System.Xml;
-using CESEnum;
-using CESType;
-using Resources;
 using ESCore;
 using System.Xml.Serialization;
 

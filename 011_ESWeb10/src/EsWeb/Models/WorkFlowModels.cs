@@ -3,14 +3,8 @@ using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
 using System.Linq;
 using System.Web;
-using CESEnum;
 using CLDBCommon;
-using CLMetaData;
-using CoESDBWrapperLib;
 using ESCore;
-using ESDm;
-using CESType;
-using Resources;
 
 namespace EsWeb.Models
 {

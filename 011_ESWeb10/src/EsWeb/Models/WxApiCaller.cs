@@ -1,6 +1,4 @@
 using System;
-using ESBasic.Helpers;
-using ESBasic.WebTools;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
@@ -11,8 +9,9 @@ namespace EsWeb.Models
     /// <summary>
     /// 调用微信的API
     /// </summary>
-    public class WxApiCaller : ESBasic.ESBaseObj
+    public class WxApiCaller : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 获取Access Token
         /// </summary>

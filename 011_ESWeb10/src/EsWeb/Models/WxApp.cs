@@ -1,11 +1,6 @@
 using ESBasic;
-using ESBasic.Helpers;
 using CLDBCommon;
-using ESDataIO;
-using ESDataIO.Objects;
 using Fleck;
-using ESDataIO.WxAdditional;
-using ESBasic.NetworkTools;
 
 namespace EsWeb.Models
 {

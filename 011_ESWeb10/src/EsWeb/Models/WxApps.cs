@@ -2,10 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using ESBasic;
-using ESBasic.Helpers;
 using CLDBCommon;
-using ESDataIO;
-using ESDataIO.Objects;
 
 namespace EsWeb.Models
 {

@@ -5,14 +5,14 @@ namespace EsWeb.Models
 {
     public class WxDepts : Dictionary<int, WxDept>
     {
-        private CLDBCommon.CESTypeConnState m_st;
+        private CESTypeConnState m_st;
 
         public WxDepts ()
         {
 
         }
 
-        public WxDepts (CLDBCommon.CESTypeConnState st)
+        public WxDepts (CESTypeConnState st)
         {
             this.m_st = st;
         }

@@ -3,12 +3,7 @@ using System.Linq;
 using System.Xml;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using wxCrypt.Tencent;
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Logger;
-using ESBasic.Helpers;
-using ESCat1;
 
 namespace EsWeb.Models
 {
@@ -19,6 +14,7 @@ namespace EsWeb.Models
     /// </summary>
     public class WxHelper : ESBaseObj, IWxHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// An agentId equal to this value switches token, jsapi ticket and media requests from the
         /// qyapi host to the api.weixin.qq.com host.

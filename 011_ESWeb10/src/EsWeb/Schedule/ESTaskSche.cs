@@ -1,7 +1,6 @@
 using System.Web;
 using CLDBCommon;
 using EsWeb.Utility;
-using System.DirectoryServices.Protocols;
 namespace EsWeb.Schedule
 {
 }

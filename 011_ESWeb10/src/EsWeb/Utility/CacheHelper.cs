@@ -1,6 +1,5 @@
 using CLDBCommon;
 using CoESDBWrapperLib_x64;
-using DEFINE;
 using EsWeb.Models;
 using System;
 using System.Collections.Generic;

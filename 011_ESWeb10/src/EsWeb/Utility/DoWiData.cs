@@ -1,7 +1,5 @@
 using EsWeb.Utility;
 using EsWeb.Utility.Im;
-using EsCore;
-using EWAInterfaces;
 
 namespace EsWeb.Utility
 {

@@ -1,7 +1,6 @@
 using EsWeb.Models;
 using EsWeb.Utility.Im;
-using EsWeb.Utility.Session;
-using EsCore;
+using SameSiteMode = EsWeb.Models.SameSiteMode;
 using Fleck;
 using Newtonsoft.Json;
 using System;

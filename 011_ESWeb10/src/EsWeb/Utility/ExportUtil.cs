@@ -9,13 +9,9 @@ using System.Web.UI;
 using ICSharpCode.SharpZipLib.Zip;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;
-using ESBasic.Helpers;
 using EsWeb;
 using CLDBCommon;
 using EsWeb.Utility.ESWebCore;
-using CESDM;
-using CESPrint;
-using wxCrypt;
 
 using ESCal3;
 using DataRow = System.Data.DataRow;

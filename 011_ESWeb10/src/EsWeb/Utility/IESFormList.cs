@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.Web;
 
-using ESBase.Helpers.Instances;
-using ESBase.Consts;
 using EsWeb.Utility;
 
 namespace EsWeb.Utility

@@ -2,7 +2,6 @@ using System;
 using System.Text;
 using System.Xml;
 using EsWeb;
-using EsWeb.ExtraLib;
 using EsWeb.Utility;
 using System.Drawing;
 using Spire.Xls;

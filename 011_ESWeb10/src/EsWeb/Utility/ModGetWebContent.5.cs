@@ -3,25 +3,16 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
 using Spire.Xls;
-using Spire.Xls.Core.Spreadsheet.Pivot;
-using Spire.Xls.Core.Spreadsheet.ConditionalFormatting;
 using Spire.Xls.Core.Spreadsheet.Collections;
 using System.Drawing;
 using Spire.Xls.Core.Spreadsheet.Shapes;
 using NPOI.SS.Formula.Functions;
 using Spire.Xls.Core;
 using Spire.Xls.Core.Spreadsheet;
-using Spire.Xls.Base;
 using System.Web;
 using System.Data;
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Helpers;
 using ESBasic.ObjectManagement;
-using CLDBOpr;
-using CLDBModel;
-using CLDBOpr.Logic.Mda;
-using Spire.Xls.Core.Spreadsheet.HtmlConverter;
 
 namespace EsWeb.Utility
 {

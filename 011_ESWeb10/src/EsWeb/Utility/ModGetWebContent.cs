@@ -6,7 +6,6 @@ using System.Globalization;
 using System.Linq;
 using System.Threading;
 using System.Xml;
-using EnterpriseServer;
 using EsWeb.Utility.ESWebCore;
 using Spire;
 using Spire.Xls;
@@ -14,7 +13,6 @@ using Spire.Xls.Core;
 using Spire.Xls.Core.Spreadsheet;
 using Spire.Xls.Core.Spreadsheet.Collections;
 using StackExchange.Redis;
-using XlContentTagStatement = EnterpriseServer.XlContentTagStatement;
 
 namespace EsWeb.Utility
 {

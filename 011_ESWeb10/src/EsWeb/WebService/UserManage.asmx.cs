@@ -1,11 +1,6 @@
 using System.Web.Services;
 using System.Web.Services.Protocols;
-using CESEnum;
-using CESType;
-using CLMetaData;
 using ESCore;
-using ESDm;
-using CoESDBWrapperLib;
 using ESCal3;
 using CLDBCommon;
 using EsWeb.Models;

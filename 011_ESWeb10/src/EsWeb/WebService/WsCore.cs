@@ -5,7 +5,6 @@ using System.Linq;
 using System.Web;
 using System.Web.Services;
 using System.Xml;
-using ESBasic.Helpers;
 using EsWeb.Models;
 using EsWeb.Utility;
 using EsWeb.Utility.ESWebCore;

@@ -10,43 +10,16 @@ using System.Data.SqlClient;
 using System.IO;
 using System.Threading;
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Helpers;
-using ESBasic.Logger;
 using ESBasic.ObjectManagement;
-using ESBasic.ObjectManagement.Managers;
-using ESBasic.ObjectManagement.DBStore;
-using ESBasic.Loggers;
 
-using ESPlus.Rapid;
-using ESPlus.Serialization;
-using ESPlus.Application.CaseHistory.Client;
-using ESPlus.Application.Basic.Client;
-using ESPlus.Application.Engine.Client;
-using ESPlus.Application.ApInstance.Client;
-using ESPlus.Application.Basic.Server;
-using ESPlus.Application.Basic.Component;
-using ESPlus.Application.Basic.Helpers;
-using ESPlus.Application.ScheduledTask.Client;
-using ESCal;
-using ESCal.Defines;
-using ESCal.Logs;
-using ESCal.BizCalendar;
-using ESCal.BizProcess;
-using ESCal.FlowCaseDisplayer;
-using ESSmartSocket;
-using ESBarcode;
-using wxCrypt;
-using ClCom = ESPlus.Application.Basic.Client.Common;
-using ClsComNoPlugin = ESPlus.Application.Basic.Client.CommonNoPlugin;
 
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using GarsaLio.Models;
+using EsWeb.Models;
 
-namespace GarsaLio.Controllers
+namespace EsWeb.Controllers
 {
-    public class MbFormBaseController : iGarsaLioBaseApiController
+    public class MbFormBaseController : BaseApiController
     {
         #region script
         protected string _GetWxConfigInfo(int agentId, string url)

@@ -4,10 +4,11 @@ using System.Linq;
 using System.Collections;
 using CLDBCommon;
 
-namespace GarsaLio.Utility
+namespace EsWeb.Utility
 {
     public class MbFormList : ESBaseObj, IESFormList
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         BOTable m_oDt = new BOTable();
 
         CESTypeConnState theSt{ get { return m_st; } set { m_st = value; } }
@@ -16,14 +17,14 @@ namespace GarsaLio.Utility
         private int m_iPageNo;
         private int m_iPageSize = 20;
         private string m_sRtId = "";
-        GarsaLio.Models.ConnInfo thisConn = new GarsaLio.Models.ConnInfo();
+        EsWeb.Models.ConnInfo thisConn = new EsWeb.Models.ConnInfo();
         private CESTypeConnState m_st = default(CESTypeConnState);
 
         public MbFormList(string rtId)
         {
             m_sRtId = rtId;
         }
-        public MbFormList(string rtId, GarsaLio.Models.ConnInfo conn) : this(rtId)
+        public MbFormList(string rtId, EsWeb.Models.ConnInfo conn) : this(rtId)
         {
             m_sRtId = rtId;
             thisConn = conn;

@@ -9,7 +9,7 @@ using Spire.Xls;
 using Spire.Xls.Charts;
 using Spire.Xls.Core;
 using ESCore3;
-namespace GarsaLio.Utility
+namespace EsWeb.Utility
 {
     public partial class ModGetWebContent
     {

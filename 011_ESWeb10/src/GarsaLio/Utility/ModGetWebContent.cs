@@ -5,9 +5,9 @@ using Microsoft.VisualBasic;
 using Spire.Xls;
 using Spire.Xls.Core;
 using Spire.Xls.Collections;
-using GarsaLio.Utility.GarsaLioCore;
+using EsWeb.Utility.ESWebCore;
 
-namespace GarsaLio.Utility
+namespace EsWeb.Utility
 {
     public partial class ModGetWebContent
     {

@@ -15,7 +15,6 @@ using System.Runtime.InteropServices;
 
 using CLDBCommon;
 using ESCore;
-using ESCal;
 
 using EsWeb.Utility.ESWebCore;
 

@@ -1,10 +1,7 @@
 using System;
 using System.Web;
-using com.ca.hdp;
-using com.ca.idm;
-using WelsaRen.Idm.Service;
 
-namespace GarsaLio.Models
+namespace EsWeb.Models
 {
     /// <summary>
     /// 文件属性绑定Model

@@ -1,7 +1,5 @@
 namespace EsWeb.Utility.ESWebCore
 {
-    using EsWeb.Core;
-    using EsWeb.DbProcess;
     using EsWeb.Utility;
     using System.Web;
 

@@ -1,15 +1,4 @@
-using ClCaseRule;
-using CLDBSource;
-using CLQuery;
-using CLTableOperator;
 using ESBasic;
-using ESBasic.Pub;
-using EsCoordination;
-using ESDataMapping;
-using ESFileSys;
-using ESFileSys.Attachments.E3FileManager;
-using ESWebCore.EsWorkFlow;
-using ESWF.Variants;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;

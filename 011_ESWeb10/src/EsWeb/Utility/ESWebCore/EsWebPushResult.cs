@@ -1,4 +1,3 @@
-using ESBasic.Pub.Comments;
 using System.Collections.Generic;
 
 namespace EsWeb.Utility.ESWebCore

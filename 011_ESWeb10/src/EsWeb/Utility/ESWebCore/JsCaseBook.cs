@@ -8,14 +8,13 @@ using System.Resources;
 
 using CLDBCommon;
 
-using ClESFrame;
 using EsWeb.Models;
-using BPubFunc = ClESFrame.Pubfunc;
 
 namespace EsWeb.Utility.ESWebCore
 {
    public class JsCaseBook : ESBaseObj
    {
+       public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
       #region Vars
 
       public CaseBookInfo thisBook;
@@ -866,7 +865,7 @@ namespace EsWeb.Utility.ESWebCore
          recNum = nRecNum - 1;
       }
 
-      internal void xl_getV(ref object v, CESEnum_BaseType bt, ref bool bIsNull, bool zeroIsNull = true, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.Tf_DateTime)
+      internal void xl_getV(ref object v, CESEnum_BaseType bt, ref bool bIsNull, bool zeroIsNull = true, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.DateTime)
       {
          if (v == null)
             v = "";
@@ -927,7 +926,7 @@ namespace EsWeb.Utility.ESWebCore
                      canConvert = true;
                   }
 
-                  if (canConvert && (timeFmt == CESEnum_TimeFmt.Tf_Time || (timeFmt == CESEnum_TimeFmt.Tf_DateTime && System.Text.RegularExpressions.Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
+                  if (canConvert && (timeFmt == CESEnum_TimeFmt.Tf_Time || (timeFmt == CESEnum_TimeFmt.DateTime && System.Text.RegularExpressions.Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
                   {
                      v = "1899-12-30 " + String.Format("{0:HH:mm:ss}", temp);
                   }
@@ -966,7 +965,7 @@ namespace EsWeb.Utility.ESWebCore
          }
       }
 
-      public static string F_NumToDate(double x, int fmt=0, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.Tf_DateTime)
+      public static string F_NumToDate(double x, int fmt=0, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.DateTime)
       {
          if (x < 0)
             return "";

@@ -9,23 +9,14 @@ using System.Runtime.InteropServices;
 using ICSharpCode.SharpZipLib.Zip;
 
 using Microsoft.Win32;
-using ESBasic.Security;
 using ESBasic;
 using ESCal3;
 
 
-using wxCrypto.wxCrypto;
 using CLDBCommon;
-using ESBarcode;
 
-using ESCalclient;
 
-using EsWeb.Utility.Enum;
-using ESCal3Web.xlWeb.wUtilData;
-using ESCal3Web.xlData;
 using EsWeb.Models;
-using Interop.CoESDBWrapperLib;
-using ESBasic.Other;
 
 namespace EsWeb.Utility.ESWebCore
 {

@@ -1,4 +1,3 @@
-using Microsoft.Threading.Tasks;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -7,20 +6,14 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Object;
-using JLCommon;
 using System.IO;
 using ESCore3;
-using ESCalBase;
-using ESCalExp;
 using Newtonsoft.Json.Linq;
 using System.Net.Http;
 using System.Web;
 using System.Drawing.Imaging;
-using ESScq3;
 using EsWeb.Controllers;
 using EsWeb.Utility.ESWebCore;
-using ESDrp3;
 using System.Web.Script.Serialization;
 using Microsoft.VisualBasic;
 

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using EsWeb.Models;
 using System.IO;
-using EsWeb.DataContext;
 using System.Dynamic;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -14,7 +13,6 @@ using System.Web;
 using CLDBCommon;
 using EsWeb.Utility.ESWebCore;
 using System.Web.Hosting;
-using ESBarcode;
 using EsWeb.Utility;
 
 namespace EsWeb.Utility.ESWebCore

@@ -1,7 +1,6 @@
 using CLDBCommon;
 using ESCal3;
 using ESCore3;
-using ESDm;
 using System;
 using System.Collections;
 using System.Collections.Generic;

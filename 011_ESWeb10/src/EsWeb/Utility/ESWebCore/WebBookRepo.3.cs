@@ -5,8 +5,6 @@ using System.Resources;
 using CLDBCommon;
 using Newtonsoft.Json;
 using EsWeb.Models;
-using ESRule;
-using TableDiffPub;
 
 namespace EsWeb.Utility.ESWebCore
 {

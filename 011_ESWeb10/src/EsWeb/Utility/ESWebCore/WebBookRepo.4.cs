@@ -11,9 +11,6 @@ using System.Threading;
 using System.Xml.XPath;
 
 using CLDBCommon;
-using ESCORE;
-using ESDM;
-using ESCAL;
 using NPOI;
 using NPOI.Util;
 using NPOI.HSSF.UserModel;

@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using CLDBCommon;
-using ESCalculator1;
-using ESRtTabsUtility;
 using System.Xml;
 using System.Xml.Serialization;
 using System.IO;
@@ -12,8 +10,6 @@ using System.Runtime.Serialization.Formatters.Binary;
 using EsWeb.Models;
 using System.Net.Http;
 using EsWeb.Controllers;
-using static EsWeb.Utility.Pubfunc;
-using CoESDBWrapperLib;
 using System.Net.Http.Headers;
 
 namespace EsWeb.Utility.ESWebCore

@@ -8,46 +8,24 @@ using System.Text;
 using System.Data;
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.Loggers;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using ESDataMapping;
-using ESBasic.Extensions;
-using ConditionFormat;
-using ESRul;
-using EsWeb.BLL;
 using System.Security;
 using System.Threading;
 using System.Resources;
 using System.Security.Cryptography.X509Certificates;
-using Excel;
-using Excel.FormulaParse;
-using EsWeb.Utility.ViewUtil;
-using EsWeb.Sms;
 
 using EsWeb.Models;
-using EsWeb.BaseCtrl;
 using ICSharpCode.SharpZipLib.Zip;
 using System.Drawing.Imaging;
-using Interop.CoESDBWrapperLib_x64;
 using Microsoft.VisualBasic;
 using Newtonsoft.Json.Converters;
-using wxCrypt;
 using EsWeb.Utility.Im;                     //isJSON格式验证
 using System.Web;
 using System.Web.Mvc;
-using EsWeb.Utility.ApiResult;
 using System.Collections.Concurrent;
-using EsWeb.Utility.Utils;
-using ConditionFormat.Models;
 
-using EsWeb._63RepWeb.visualWebpart.ExcelServices;
-using EsWeb._63RepWeb.visualWebpart.ExportToBook;
-using EsWeb._63RepWeb.visualWebpart.PivotHelper;
 using EsWeb.Controllers;
-using EsWeb.Utility.Notice;
-using EsWeb.Utility.Plugin;
 
 namespace EsWeb.Utility.ESWebCore
 {

@@ -22,7 +22,7 @@ namespace EsWeb.Utility.ESWebCore
                 esm.Connect(st, "", "");
                 esm.TerminateSession(st.loginInfo.sesId, mark);
                 DBHelper.RemoveDba(st);
-                Util.SendESMsg(st, CESEnum.CESEnum_IMesop.iLogout);
+                Util.SendESMsg(st, CESEnum_IMesop.iLogout);
             }
             catch { }
             finally
@@ -37,7 +37,7 @@ namespace EsWeb.Utility.ESWebCore
                 catch { }
             }
         }
-        public static ESModel.ESUsers GetUsers(CESTypeConnState st, string roleName = "", int roleId = 0, int uType = -1, string deptIds = "",
+        public static ESUsers GetUsers(CESTypeConnState st, string roleName = "", int roleId = 0, int uType = -1, string deptIds = "",
     bool withSubDept = false, string inUserIds = "", bool validOnly = false, int mgrId = 0)
         {
             ESDm.ESUserRepo repo = new ESDm.ESUserRepo();
@@ -51,15 +51,15 @@ namespace EsWeb.Utility.ESWebCore
         /// This fills in the user, the home record and the login flags from the repositories. un
         /// defaults to 5 and is only replaced when licence info is found.
         /// </summary>
-        public static void AfterLogin(ref CESTypeConnState st, ref ESModel.ESUser user, ref ESModel.ESHome home, 
-            bool addLog, string clnVersion, out int acctDay, out int un, out CESEnum.CESType_UserOption userOpt)
+        public static void AfterLogin(ref CESTypeConnState st, ref ESUser user, ref ESHome home, 
+            bool addLog, string clnVersion, out int acctDay, out int un, out CESType_UserOption userOpt)
         {
             acctDay = 0;
             un = 5;
             userOpt = null;
             ESDm.ESUserRepo userRepo = new ESDm.ESUserRepo();
             userRepo.Connect(st, "", "");
-            ESModel.ESUser u = userRepo.GetOne(st.loginInfo.userId);
+            ESUser u = userRepo.GetOne(st.loginInfo.userId);
             if (u == null) throw new Exception(userRepo.ErrDescription);
 
             user = u;
@@ -109,10 +109,10 @@ namespace EsWeb.Utility.ESWebCore
 
         public static void AddLog(CESTypeConnState st, string funcName, string desc)
         {
-            ESModel.ESLogItem item = new ESModel.ESLogItem(funcName, desc, CESEnum.CESEnum_AppNo.anAccount, CESEnum.CESEnum_LogType.ltCommon, "");
+            ESLogItem item = new ESLogItem(funcName, desc, CESEnum_AppNo.anAccount, CESEnum_LogType.ltCommon, "");
             AddLog(st, item);
         }
-        public static void AddLog(CESTypeConnState st, ESModel.ESLogItem log)
+        public static void AddLog(CESTypeConnState st, ESLogItem log)
         {
             ESDm.ESLogRepo repo = new ESDm.ESLogRepo();
             repo.Connect(st, "", "");
@@ -123,7 +123,7 @@ namespace EsWeb.Utility.ESWebCore
         /// Without a local connection, a static connection has its state rebuilt from the session.
         /// With no session, the method returns and nothing is cleaned up.
         /// </summary>
-        public static void Logout(CESTypeConnState st, CLDBCommon.IDBAccessor localDba, EsWeb.Models.CESType_Session session, string mark = "")
+        public static void Logout(CESTypeConnState st, CLDBCommon.IDBAccessor localDba, CESType_Session session, string mark = "")
         {
             if (localDba == null)
             {
@@ -132,8 +132,8 @@ namespace EsWeb.Utility.ESWebCore
                     if (session == null)
                         return;
                     st.loginInfo.sesId = session.Id;
-                    st.loginInfo.appNo = (int)CESEnum.CESEnum_AppId.aidEntrySys;
-                    st.loginInfo.loginType = CESEnum.CESEnum_LoginType.lpDefault;
+                    st.loginInfo.appNo = (int)CESEnum_AppId.aidEntrySys;
+                    st.loginInfo.loginType = CESEnum_LoginType.lpDefault;
                     st.db = session.Db;
                     st.loginInfo.userId = session.UserId;
                     st.loginInfo.userName = session.UserName;

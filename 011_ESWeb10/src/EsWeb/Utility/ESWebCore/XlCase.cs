@@ -4,16 +4,8 @@ using System.Linq;
 using System.Text;
 using System.Data;
 using System.Resources;
-using ESBase.Enums;
 using CLDBCommon;
-using ClESVar;
-using Title.ED.Data;
-using ESData.Model;
-using ESData.Model.ED;
 using System.Text.RegularExpressions;
-using ESData.Utilities;
-using ESData.Utilities.Xml;
-using ESData.Utilities.VFExtend;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -27,6 +19,7 @@ namespace EsWeb.Utility.ESWebCore
      *********************************************/
     public class XlCaseBook : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         ResourceManager mRm = Resources.res.ResourceManager;
         public CaseBookInfo thisBook;
         public EsWeb.Models.XlBookData m_oXlBookData;
@@ -423,7 +416,7 @@ namespace EsWeb.Utility.ESWebCore
         /// 如果为1,是指时间值保存时可省略时间部分；
         /// 如果为2,是指时间值保存时可省略日期部分；
         /// </param>
-        internal void xl_getV(ref object v, CESEnum_BaseType bt, ref bool bIsNull, bool zeroIsNull = true, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.normal)
+        internal void xl_getV(ref object v, CESEnum_BaseType bt, ref bool bIsNull, bool zeroIsNull = true, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.DateOrTime)
         {
 
             if (v == null)
@@ -525,7 +518,7 @@ namespace EsWeb.Utility.ESWebCore
                     // 只有时间的值, 日期部分取 1899-12-30
                     if (bIsDate && (
                         timeFmt == CESEnum_TimeFmt.onlyTime ||
-                        (timeFmt == CESEnum_TimeFmt.normal && Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
+                        (timeFmt == CESEnum_TimeFmt.DateOrTime && Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
                     {
                         v = "1899-12-30 " + string.Format("{0:HH:mm:ss}", dt);
                     }
@@ -583,7 +576,7 @@ namespace EsWeb.Utility.ESWebCore
         /// <param name="x"></param>
         /// <param name="fmt"></param>
         /// <returns></returns>
-        public static string F_NumToDate(double x, int fmt = 0, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.normal)
+        public static string F_NumToDate(double x, int fmt = 0, CESEnum_TimeFmt timeFmt = CESEnum_TimeFmt.DateOrTime)
         {
             if (x < 0)
             {
@@ -976,7 +969,7 @@ namespace EsWeb.Utility.ESWebCore
         public bool isLock;
         public bool isHidden;
 
-        public Rtf.Services.Enum.Enum_LinkType linkType;
+        public Enum_LinkType linkType;
         public String linkRtId;
         public String linkRtName;
         public String linkUrl;

@@ -1,6 +1,5 @@
 namespace EsWeb.Utility.ESWebCore
 {
-    using EsWeb.DbProcess;
     using EsWeb.Utility;
     using System;
     using System.Collections;

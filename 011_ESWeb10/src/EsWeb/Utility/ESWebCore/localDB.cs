@@ -6,8 +6,6 @@ using System.Web;
 using CLDBCommon;
 using EsWeb.Models;
 using System.Xml;
-using ClESRule_Lib;
-using ESWeb_WebApi.Utility;
 
 namespace EsWeb.Utility.ESWebCore
 {

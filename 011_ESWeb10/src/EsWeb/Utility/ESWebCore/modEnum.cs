@@ -1,4 +1,3 @@
-using ESBase.Enums;
 
 namespace EsWeb.Utility.ESWebCore
 {

@@ -1,17 +1,13 @@
 using System;
 using System.Linq;
-using ESBasic.Security;
 using ESBasic;
 using System.Web;
 using System.IO;
 using System.Web.SessionState;
-using ClassLibrary1;
 using System.Text.RegularExpressions;
-using ESBasic.Helpers;
-using CCWin;
 using ES;
 
-namespace GarsaLio.Utility.GarsaLioCore
+namespace EsWeb.Utility.ESWebCore
 {
     /// <summary>
     /// 常量定义

@@ -3,7 +3,6 @@ using System.Linq;
 using System.Web;
 using System.Collections;
 using System.Xml;
-using ESBaseHelperJS;
 using CLDBCommon;
 using System.Collections.Generic;
 using EsWeb;
@@ -11,24 +10,45 @@ using EsWeb.Models;
 
 namespace EsWeb.Utility.ESWebCore
 {
-    public class WebBookRepo : ESBaseObj
+    public partial class WebBookRepo : ESBaseObj
     {
         #region  properties
+#if false // copy: the built one stands in 011_ESWeb10
         public CaseBookInfo thisBook;//当前case上下文关联的书簿信息
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public XlBookData m_oXlBookData;//当前簿Json导出数据
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private cTmp m_oTmp;//表模板对象
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private ESRtTables m_oESTabs;//数据表对象集
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private cRuleQrys m_oRuleQrys;//规则明细查询对象集
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private cRules m_oRuleUpds;//规则明细刷新对象集
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal CESTypeConnState m_conn;//数据库连接信息
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moTpRoot;//taskData xml对象根节点
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private IDBAccessor m_oLocalDba;//当前操作的本地以文件形式存储的数据库DBA对象
+#endif
         #endregion
         public override DBMSTypes DBMSType2 { get; set; }
+#if false // copy: the built one stands in 011_ESWeb10
         public XlTables Tabs
         {
             get { return m_oXlBookData.tabs; }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Refills fields that have value-binding rules; an empty list means all fields, otherwise
         /// only the comma-separated local names given. Read-only books are left unchanged.
@@ -108,7 +128,9 @@ namespace EsWeb.Utility.ESWebCore
                 throw ex;
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcTransData_(ref string sChangedFlds, string lastRepref, string lastKK, ref bool bNoClearDetail, Dictionary<string, ArrayList> TransPara)
         {
             // Kept fields are copied only for a new, non-linked book saved from a record of the
@@ -125,7 +147,9 @@ namespace EsWeb.Utility.ESWebCore
                     TransData(TransPara, ref sChangedFlds, thisBook.kk);
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private bool noClear(string sLastKK, string kk, ref bool bNoClearDetail, ref string changedFlds)
         {
             Dictionary<string, string> hsChgFlds = new Dictionary<string, string>();//报表对应修改字段
@@ -259,7 +283,9 @@ namespace EsWeb.Utility.ESWebCore
                 changedFlds = joinHash(ref hsChgFlds, ";", ":", true);
             return true;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Looks a field up by numeric id or by name across all tables and returns the first match;
         /// any group prefix before the dot is not used in the match. The out table is only set when
@@ -318,6 +344,8 @@ namespace EsWeb.Utility.ESWebCore
                 return fldOut;
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Writes passed-in values into the local tables in one transaction: common-table fields
         /// are updated in the current row, detail-table fields are grouped per table and inserted
@@ -494,7 +522,9 @@ namespace EsWeb.Utility.ESWebCore
                 if (bBegin) m_oLocalDba.RollbackTrans();
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Sets up the page view: works out print permission, marks locked and hidden fields,
         /// attaches css and format styles, gathers rule input variables and the linked fields. Any
@@ -570,7 +600,9 @@ namespace EsWeb.Utility.ESWebCore
             }
 
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private string GetLinkFlds()
         {
             string sOut = "";
@@ -588,6 +620,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             return sOut;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void setFldCss(ref XmlElement tsNode, ref XmlElement cssNode)
         {
             if (cssNode == null)
@@ -613,6 +647,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void setFldFormat(ref XmlElement stsRoot, ref XmlElement tsNode)
         {
             if (stsRoot == null)
@@ -634,6 +670,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Replaces inputsRoot with a new element holding one InputVars node per query rule that
         /// has inputs, each input given as "name:type".
@@ -668,6 +706,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void case_setArea(ref XmlElement tsNode, string sLockFlds, string sHiddenFlds, bool isReadOnly, bool wiReadOnly = false)
         {
             string sLockFldIds = ",";
@@ -714,6 +754,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void GetProtectSheetInfo(string rtId, cTmpProp prop)
         {
             string sProtectSheetIds = "";
@@ -774,6 +816,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             this.thisBook.ProtectSheetIds = sProtectSheetIds;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Loads the template, its tables, query and update rules and the user's template rights
         /// into the book settings. Returns false with m_err set when a load fails.
@@ -950,11 +994,14 @@ namespace EsWeb.Utility.ESWebCore
             }
             return true;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void AppendAttchFldRule(ESRtTables tabs)
         {
             cRuleQryRepo ruleQryRepo = new cRuleQryRepo();
             ruleQryRepo.ConnectLocal(Util.localDbKey(this.m_conn), "");
             ruleQryRepo.ConvertAttchFldToRule(tabs, thisBook.wftId, true, this.DBMSType2);
         }
+#endif
     }
 }

@@ -9,22 +9,17 @@ using System.Xml;
 using System.Xml.XPath;
 
 using CLDBCommon;
-using CLDCalEngine;
-using CLDCommon;
-using ESAPP;
-using ESBASE;
-using ESCAL.VSTA;
 using ICSharpCode.SharpZipLib.Zip;
 using Newtonsoft.Json;
 using EsWeb.Models;
 using System.Web;
-using ESData.DataProcess;
 
 namespace EsWeb.Utility.ESWebCore
 {
-    public partial class WebBookRepo : ESCore.ESBaseObj
+    public partial class WebBookRepo : ESBaseObj
     {
         //取得格線上的本機暫存照片
+#if false // copy: the built one stands in 011_ESWeb10
         public List<object> getTmpPics()
         {
             XmlNode picsNode = moTpRoot.SelectSingleNode("WebContent/pics");
@@ -54,6 +49,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             return PcList; 
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public List<object> getFloatSigns()
         {
             List<object> FloatSignList = new List<object>();
@@ -76,11 +73,13 @@ namespace EsWeb.Utility.ESWebCore
             return FloatSignList;
 
         }
+#endif
       
         //花時最多，約40%
         //地端模式下自XML檔，線上模式下自DB
         //若系統管理者未修改過格式(WebContent為null)則由系統自動產生XML
         //要注意若由系統自動產生了XML則要寫入DB中，以供之後列印聯單時使用
+#if false // copy: the built one stands in 011_ESWeb10
         public bool MakeTpRoot_(ref XmlElement TpRoot, Dictionary<int, string> hFldsCss)
         {
 
@@ -196,7 +195,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void MakeAutoFilterInfo()
         {
             // A new list is assigned each time, so it is empty, not null, when there is no
@@ -216,7 +217,9 @@ namespace EsWeb.Utility.ESWebCore
                 m_oXlBookData.autoFilterInfo.Add(new AutoFilterInfo() { sh = sh, r = r, c = c });
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void LoadTpRoot(string tpRootXml)
         {
             XmlDocument doc = new XmlDocument();
@@ -262,10 +265,12 @@ namespace EsWeb.Utility.ESWebCore
             GetTables();
 
         }
+#endif
 
 
 
         //建立css fonts borders 存放位置
+#if false // copy: the built one stands in 011_ESWeb10
         private void MakeCssInfo(Dictionary<int, string> hFldsCss)
         {
             if (moCssRoot == null) { return; }
@@ -341,9 +346,11 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
 
         //fontSize單位若為pt需轉成pixel
+#if false // copy: the built one stands in 011_ESWeb10
         private string GetFontSize(string fontSize)
         {
             // Only values ending in "pt" are converted; others pass through unchanged. E.g. "12pt"
@@ -354,8 +361,10 @@ namespace EsWeb.Utility.ESWebCore
             double.TryParse(s, out d);
             return Math.Round(Pt2Px(d)) + "px";
         }
+#endif
 
         //將Local轉貼過來的值讀出
+#if false // copy: the built one stands in 011_ESWeb10
         private string case_FillPropFromLocal_(string rtId, int tId, ref string fldIdsHasAutoIdBeforeSave)
         {
             string ret = "";
@@ -375,8 +384,10 @@ namespace EsWeb.Utility.ESWebCore
             }
             return ret;
         }
+#endif
         //包含所有工作表
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void calFormatConditions_All()
         {
             // Conditional formats are skipped for login types N, T and J unless
@@ -397,6 +408,8 @@ namespace EsWeb.Utility.ESWebCore
                 moCalculator.calFormatConditions(hFcs[sKey], ref hFakeCss);
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void MakeSheetInfo()
         {
             m_oXlBookData.sheets = new List<sheet>();
@@ -594,17 +607,21 @@ namespace EsWeb.Utility.ESWebCore
 
             System.Threading.Thread.CurrentThread.CurrentCulture = oldCI;
         }
+#endif
 
 
 
         //各工作表追加工作表參數範圍
+#if false // copy: the built one stands in 011_ESWeb10
         private void GetParmasRng(int no, ref int r1, ref int c1, ref int r2, ref int c2)
         {
             r1 = 0; c1 = 0; r2 = 0; c2 = 0;
             m_oWebContentHelper.GetParmasRng_fs(thisBook.kk, no, ref r1, ref c1, ref r2, ref c2);
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 各個工作表的範圍最大值
         /// 1.資料量     t/k[random]
@@ -675,6 +692,7 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
         //各個工作表的範圍最大值
         //1.資料量     t/k[random]
@@ -685,6 +703,7 @@ namespace EsWeb.Utility.ESWebCore
         //取得Merge儲存格區域 => 不考慮width = 0的情形 => 後來有說明etag有width = 0需判斷 *********
         //並取得多個Merge連接合併儲存格的最大範圍 => 單一儲存格是寫#C#，多格則寫#C1#C2#
         //Workaround for an JExcel bug, load the entire first row before the load vertically spanned cell.
+#if false // copy: the built one stands in 011_ESWeb10
         private void GetMaxRngOfMerged(XmlElement shNode, int no, ref int Common_r1, ref int Common_r2, ref int Common_c1, ref int Common_c2)
         {
             // All four outputs are reset, so a sheet with no merged cells yields zeros, which the
@@ -754,14 +773,18 @@ namespace EsWeb.Utility.ESWebCore
             Common_c1 = Max_c1;
             Common_c2 = Max_c2;
         }
+#endif
         #region Chart
+#if false // copy: the built one stands in 011_ESWeb10
         public List<object> ChartList
         {
             get { return chartList; }
         }
+#endif
         #endregion
 
         #region 仿照wftRepo
+#if false // copy: the built one stands in 011_ESWeb10
         private object GetRng(XmlNode node)
         {
             if (node == null)
@@ -777,8 +800,10 @@ namespace EsWeb.Utility.ESWebCore
                 c2 = Convert.ToInt32(Util.GetAttribute(node, "c2"))
             };
         }
+#endif
         #endregion
         //並沒有填值進入儲存格
+#if false // copy: the built one stands in 011_ESWeb10
         private List<List<List<cell>>> MakeArrv(Dictionary<int, string> hFldsCss, string ChangedFlds = "")
         {
             // Clear must run first so Update works on a grid sized to the current sheets.
@@ -787,6 +812,8 @@ namespace EsWeb.Utility.ESWebCore
 
             return m_oXlBookData.cells;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void Clear()
         {
             //ref cell:只記錄填表人User輸入的值
@@ -828,9 +855,11 @@ namespace EsWeb.Utility.ESWebCore
                 throw ex;
             }
         }
+#endif
         // ChangedFlds="TableID:Treqs1,Treqs2;Table2D:Treqs3,Treqs4"
         // Note: 不能再使用tNode! 必需先廣泛update所有tNode，再挑選欲更新之parent tNode
         // Note: FEIcd54367，條件格式到 parent col 會變黑
+#if false // copy: the built one stands in 011_ESWeb10
         private void Update(Dictionary<int, string> hFldsCss, string ChangedFlds)
         {
             // Table cells are processed only for visible books, cs cells always.
@@ -876,6 +905,8 @@ namespace EsWeb.Utility.ESWebCore
                 AppendAuto2ArrV();
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal void showDataOnFlds(string flds, bool CallByOpenCase = true, bool withmark = false, bool callForShowAutoId = false, bool callForEncode = false, bool callForDecode = false)
         {
             // Expected form "Table:f1,f2;Table2:f3"; each entry must contain ':', or indexing [1]
@@ -927,5 +958,6 @@ namespace EsWeb.Utility.ESWebCore
                 EncodeOnFldChged(brcodes, tableNames, null, false);
             }
         }
+#endif
     }
 }

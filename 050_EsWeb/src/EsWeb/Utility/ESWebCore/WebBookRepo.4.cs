@@ -1,5 +1,4 @@
 using CLDBCommon;
-using ESCal;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
 using System;
@@ -14,7 +13,6 @@ using System.Data;
 using System.Net.NetworkInformation;
 using EsWeb;
 using EsWeb.Models;
-using ESWebCore;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -22,6 +20,7 @@ namespace EsWeb.Utility.ESWebCore
     {
         #region web函数
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void expandArrV0_R(List<List<cell>> arrTab, int baseRC, int insertNum, bool insertBlankRow = true)
         {
             List<cell> row = Util.GetRow(arrTab, baseRC);
@@ -64,6 +63,8 @@ namespace EsWeb.Utility.ESWebCore
                 Util.InsertRow(arrTab, Start, arrTrNew);
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void expandArrV0_C(List<List<cell>> arrTab, int baseRC, int insertNum, bool insertBlankRow = true)
         {
             int Start = baseRC;
@@ -97,6 +98,8 @@ namespace EsWeb.Utility.ESWebCore
                 rIndex += 1;
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void MoveArrV0_R(List<List<cell>> arrTab, int from, int to)
         {
             List<cell> row = Util.GetRow(arrTab, from);
@@ -106,6 +109,8 @@ namespace EsWeb.Utility.ESWebCore
             Util.InsertRow(arrTab, to + 1, newRow);
             arrTab.RemoveAt(from - 1);
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public void DelRC(string insertFlag/*r|c*/,int delNum, int baseRc = 0, int fldId = 0, int sh = 0, int r = 0, int c = 0 ,bool unMergeDone = false)
         {
             XmlElement moTbNode; 
@@ -219,6 +224,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public XlRng GetFldRng(int fldId)
         {
             XmlNode f = moTsNode.SelectSingleNode("t/f[@i=" + fldId + "]");
@@ -232,6 +239,8 @@ namespace EsWeb.Utility.ESWebCore
             };
 
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public XlRng GetTabRng(int tabId)
         {
             XmlNode f = moTpRoot.SelectSingleNode("ts/t[@i=" + tabId + "]");
@@ -244,6 +253,8 @@ namespace EsWeb.Utility.ESWebCore
                 sheetIdx = Util.GetAttributeInt(f, "sh")
             };
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void clearRow(XlTable tab, List<int> rowLst)
         {
             foreach (XlField f in tab.Flds)
@@ -267,6 +278,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public bool ClearRngVal(XlField f, XlRng xlRng, bool unlockRng = false, bool clearVal = true, bool clearDD = false)
         {
             var ret = false;
@@ -317,7 +330,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return ret;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void delRowInArrV(int sh, int baseRC, int delNum)
         {
             List<List<cell>> tabCells = m_oXlBookData.cells[sh];
@@ -409,6 +424,8 @@ namespace EsWeb.Utility.ESWebCore
             // layout before deletion.
             tabCells.RemoveRange(baseRC - 1, delNum);
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void delColInArrV(int sh, int baseRC, int delNum)
         {
             List<List<cell>> tabCells = m_oXlBookData.cells[sh];
@@ -498,6 +515,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal void Rule_delMarkedInLocalDB(XlTable t)
         {
             cESParams p = new cESParams();
@@ -506,8 +525,10 @@ namespace EsWeb.Utility.ESWebCore
             string sql = "delete from " + t.LocalName + " where kk=? and mark=1 ";
             m_oLocalDba.ExecSql(ref sql, p);
         }
+#endif
         #endregion
         #region 内部公共函数
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Turns the object's error description into an exception.
         /// </summary>
@@ -515,6 +536,8 @@ namespace EsWeb.Utility.ESWebCore
         {
             throw new Exception(obj.ErrDescription);
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 公用函数
         /// </summary>
@@ -567,8 +590,10 @@ namespace EsWeb.Utility.ESWebCore
             }
             return ret;
         }
+#endif
         #endregion
         #region 内部规则函数
+#if false // copy: the built one stands in 011_ESWeb10
         internal int Rule_insBatch(XlTable t, string insBatch)
         {
             // insBatch holds "position:count" pairs. Example: "2:3" on an Lr table with r1 10
@@ -588,12 +613,15 @@ namespace EsWeb.Utility.ESWebCore
             t.MaxRn = t.MaxRn + insertSum;
             return insertSum;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal void ExpandRng(XlRng rng, CESEnum_TabStyle style, int recordNum)
         {
             // Only Lr and Lc ranges grow. Other styles are returned unchanged.
             if (style == CESEnum_TabStyle.Lr) { rng.r2 = rng.r2 + recordNum; return; }
             if (style == CESEnum_TabStyle.Lc) { rng.c2 = rng.c2 + recordNum; return; }
         }
+#endif
         /// <summary>
         /// 规则中包含的字段
         /// </summary>

@@ -5,14 +5,9 @@ using System.Xml;
 using System.Drawing;
 using System.Linq;
 using CLDBCommon;
-using ESBasic.Logger.V3;
 using EsWeb.Models;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using static ESCalCln.Formulor;
-using static EsWeb.Models.ChangeCellModel;
-using ConvertHelper = ESCalCln.ConvertHelper;
-using ESCalCln;
 using Util = EsWeb.Models.Util;
 namespace EsWeb.Utility.ESWebCore
 {
@@ -20,6 +15,7 @@ namespace EsWeb.Utility.ESWebCore
     {
         #region Events
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 原来在open case时执行的回调函数，把这个回调放到客户端调用。
         /// </summary>
@@ -56,7 +52,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 返回从数据库取出数据的接口
         /// </summary>
@@ -132,8 +130,10 @@ namespace EsWeb.Utility.ESWebCore
 
             return rs;
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 以某个字段作为起点，返回一个区域
         /// </summary>
@@ -164,7 +164,9 @@ namespace EsWeb.Utility.ESWebCore
             return res;
 
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 把取出的数据依次填入表格，返回数据行数
         /// </summary>
@@ -436,7 +438,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return rowNum;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void xl_UnMerge(XlRng xlRng, CESEnum_TabStyle flag)
         {
             //数据追加、修改、删除的保留行的合并是保留的
@@ -512,7 +516,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Returns the entry for the cell, creating it with sheet, row and column on first use, so
         /// repeated calls for one cell fill the same dictionary.
@@ -537,8 +543,10 @@ namespace EsWeb.Utility.ESWebCore
 
             return item;
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Deep copy by a Json.NET round trip. Only members Json.NET serializes are copied, and the
         /// copy shares no references with the source. Null gives null.
@@ -553,8 +561,10 @@ namespace EsWeb.Utility.ESWebCore
             object clone = JsonConvert.DeserializeObject(json, obj.GetType());
             return clone;
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         public void PushMerge(ref Dictionary<string, Dictionary<string, object>> h, int sh, int r, int c, string v,
             string txt, string s = "", int rowSpan = -1, int colSpan = -1, string css = "", string mergedR = "", string mergedC = "")
         {
@@ -596,7 +606,9 @@ namespace EsWeb.Utility.ESWebCore
                 Util.AppendProp(dic, "mergedC", mergedC);
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 针对vs1表取消合并单元格,需返回合并前表，即拆分前的表，sheetIdx
         /// </summary>
@@ -671,8 +683,10 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         public void xl_setMerge(XlRng xlRng, CESEnum_TabStyle flag, bool hasMergeDepend = false, XlRng xlRngMerge = null)
         {
             if (m_conn.loginInfo.loginType == CESEnum_LoginType.Insert || m_conn.loginInfo.loginType == CESEnum_LoginType.Approve ||
@@ -825,7 +839,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 按数据中的行号（及列号）定位单元格显示数据，并插入公式
         /// </summary>
@@ -978,7 +994,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 增加公式到数据库与审单系统
         /// </summary>
@@ -1022,9 +1040,11 @@ namespace EsWeb.Utility.ESWebCore
                 moBaseBook.thisBook.TpXml = TpXml;
             }
         }
+#endif
         #endregion
         #region Useful Functions
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// xlRng取Cell的左上角单元格大小
         /// </summary>
@@ -1068,6 +1088,7 @@ namespace EsWeb.Utility.ESWebCore
             // Width comes first in Size; fractions are dropped.
             return new Size((int)rn, (int)cn);
         }
+#endif
         #endregion
 
     }

@@ -17,6 +17,7 @@ namespace EsWeb.Utility.ESWebCore
 {
     public partial class WebBookRepo : ESBaseObj
     {
+#if false // copy: the built one stands in 011_ESWeb10
         private string _GetFldSize(string fld, int w, int h)
         {
             Size size = new Size(w, h);
@@ -45,7 +46,9 @@ namespace EsWeb.Utility.ESWebCore
             // Two is taken off each side. Example: the 300 by 300 default gives "F5|298\298".
             return fld + "|" + (size.Width - 2) + @"\" + (size.Height - 2);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 通过表达式获取表单字段值中的图片区域大小
         /// </summary>
@@ -83,7 +86,9 @@ namespace EsWeb.Utility.ESWebCore
                 flds = "";
             return flds;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public string joinHash(ref Dictionary<string, string> objHash, string itemSpe="", string keyValSpe="", bool keyIsFirst=false)
         {
             string res = "";
@@ -111,7 +116,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return res;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         ///  字段值变化时,进行流水号的处理
         /// </summary>
@@ -150,7 +157,9 @@ namespace EsWeb.Utility.ESWebCore
                 showDataOnFlds(fldsHasEncode, false, true, false, true, false); //表单显示流水号
 
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 此函数是页面加载时调用的
         /// </summary>
@@ -202,7 +211,9 @@ namespace EsWeb.Utility.ESWebCore
                 EncodeOnFldChged(triggerTabs, triggerLeaderTabs,oRng);
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public void CalFormulas()
         {
             if (this.m_hFormulaCells.Count == 0)
@@ -213,6 +224,8 @@ namespace EsWeb.Utility.ESWebCore
             // The pending set is emptied, so NeedCalFormulas is false until new cells are queued.
             this.m_hFormulaCells.Clear();
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public bool NeedCalFormulas
         {
             get
@@ -220,13 +233,17 @@ namespace EsWeb.Utility.ESWebCore
                 return m_hFormulaCells.Count > 0;
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void calFomulasOnPageLoad(bool expandedForm = false)
         {
             this.getFomulaCellsOnPageLoad();
             if (this.NeedCalFormulas == true)
                 this.CalFormulas();
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcCellDataValidation()
         {
             using (IESRecordset rs = this.m_oWebContentHelper.GetAllDvsRs(this.thisBook.kk))
@@ -262,14 +279,18 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
         //开案 后者 完成前审批退回后填写（award不退回）
+#if false // copy: the built one stands in 011_ESWeb10
         private bool calAllFormulas_()
         {
             // True for a new book, or for a new work item that has a WiId and a nonzero isFirst.
             return thisBook.IsNew || (thisBook.WiId != "" && thisBook.isFirst != 0 && thisBook.IsNewWi);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcOneCell_pic_(ref cell oCell, string v, int r, int c)
         {
             cESParams oPa = new cESParams();
@@ -302,7 +323,9 @@ namespace EsWeb.Utility.ESWebCore
             // Writes the cell position into the case_pic row matched by kk and name.
             m_oLocalDba.UpdateTable("case_pic", oPa1, oPa);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcOneCell_link_(ref cell oCell, string v, int r, int c)
         {
             cESParams oPa = new cESParams();
@@ -341,7 +364,9 @@ namespace EsWeb.Utility.ESWebCore
             oPa1.SetInt(1, "c", c);
             m_oLocalDba.UpdateTable("case_link", oPa1, oPa);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private bool validSign(XlField f)
         {
             // The sign records are loaded once and reused for later fields.
@@ -373,7 +398,9 @@ namespace EsWeb.Utility.ESWebCore
                 return cont.Equals(oRc.ProtectContent);
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void expandArrV0_setMergeR(cell oCell, List<List<cell>> arrTab, List<cell> arrTrOld, List<cell> arrTrBase, ref string sC, int r, int c, int insNum)
         {
             // sC lists columns already widened in this pass. Each merge is therefore stretched
@@ -436,7 +463,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private bool expandArrV0_setMergeC(cell oCell, List<List<cell>> arrTab, List<cell> arrTrOld, ref string sR, int r, int c, int insNum)
         {
             cell oCell0, oCell1; int row = r;
@@ -478,7 +507,9 @@ namespace EsWeb.Utility.ESWebCore
             return true;
 
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void GetNeedCalOnRng(string flag, int iSheetNo, int rng1, int rng2)
         {
             if (m_hAllFormula.Count == 0)
@@ -511,7 +542,9 @@ namespace EsWeb.Utility.ESWebCore
             }
 
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void GetNeedCalParamOnRng(int iSheetNo, int r1, int c1, int r2, int c2)
         {
             for (int i = r1; i <= r2; i++)
@@ -524,7 +557,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void calFormulasOnExpened(bool isInsert, string insertFlag, int insertIdx, int lNum, int iSheetNo)
         {
             if (m_hAllFormula.Count == 0)
@@ -566,7 +601,9 @@ namespace EsWeb.Utility.ESWebCore
             if (NeedCalFormulas)
                 CalFormulas();
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private bool UnmergeOrMergeFlds(string fldLocalNames, bool unmerge)
         {
             bool mergedChanged = false;
@@ -598,7 +635,9 @@ namespace EsWeb.Utility.ESWebCore
             // True when at least one merged field was handled.
             return mergedChanged;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void xl_setMergeByMergeDepend(XlField fld)
         {
             XlRng rngMergeDepend = null;
@@ -623,7 +662,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             xl_setMerge(fld.Rng, fld.Parent.Style, bHasDepend, rngMergeDepend);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private CLDBCommon.ESDataTypes dbType_(CESEnum_BaseType bt)
         {
             if (bt == CESEnum_BaseType.Date)
@@ -633,8 +674,10 @@ namespace EsWeb.Utility.ESWebCore
             else
                 return ESDataTypes.DTText;
         }
+#endif
 
         #region 获取表名，字段名
+#if false // copy: the built one stands in 011_ESWeb10
         public XlField GetFldWithPosition(int sh, int r, int c)
         {
             XlField oFld = null;
@@ -652,6 +695,8 @@ namespace EsWeb.Utility.ESWebCore
 
             return oFld;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         ///  用法同EncodeOnFldChged
         /// </summary>
@@ -683,6 +728,8 @@ namespace EsWeb.Utility.ESWebCore
             if (!string.IsNullOrEmpty(autoIdFlds))
                 showDataOnFlds(autoIdFlds, false, true, true, false, false);
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 固定表列,请变化的值,如果是分割的,那么渐渐分割后的字段.保存前调用
         /// </summary>
@@ -698,7 +745,9 @@ namespace EsWeb.Utility.ESWebCore
             xlRng.SetRng(r1, c1, -1, -1, sheetId);
             MakeAutoIdOnFldChged(oFld.TriggerAutoId, oFld.Parent.LocalName, true, xlRng);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public void EncodeByPosition(int sheetId, int r1, int c1)
         {
             XlField oFld = GetFldWithPosition(sheetId, r1, c1);
@@ -708,6 +757,8 @@ namespace EsWeb.Utility.ESWebCore
             xlRng.SetRng(r1, c1, -1, -1, sheetId);
             EncodeOnFldChged(oFld.TriggerEncode, oFld.Parent.LocalName, xlRng, true);
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public void DecodeByPosition(int sheetId, int r1, int c1)
         {
             XlField oFld = GetFldWithPosition(sheetId, r1, c1);
@@ -755,15 +806,19 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
         #endregion
 
+#if false // copy: the built one stands in 011_ESWeb10
         private string getValForXml(int sheetNo, int r, int c, ref string txt)
         {
             // Unlike the other cell lookups here, all three indices are already 0-based.
             cell oCell = this.m_oXlBookData.cells[sheetNo][r][c];
             txt = oCell.txt; return oCell.v;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void print_cutSheet(ref XmlElement tpRoot, ref XmlElement DNode, int sh)
         {
             XmlNodeList nList;
@@ -821,7 +876,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void makeRcXml_getCellNotInFld(XmlElement csRoot, int sh)
         {
             // Takes cells that are outside any field (inf missing or 0) and have fs=1, and copies
@@ -840,6 +897,8 @@ namespace EsWeb.Utility.ESWebCore
                 cNode.SetAttribute("txt", txt);
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private void SetShapeInfoForPrint(XmlNode vNode, int sh, int r, int c)
         {
             cell oCell = m_oXlBookData.cells[sh][r - 1][c - 1];
@@ -867,5 +926,6 @@ namespace EsWeb.Utility.ESWebCore
             else
                 Util.SetAttribute(vNode, "c2", (c + Convert.ToInt32(oCell.colSpan) - 1));
         }
+#endif
     }
 }

@@ -10,18 +10,10 @@ using System.Xml;
 
 using System.Drawing.Imaging;
 
-using ECM7Design;
 using CLDBCommon;
 
-using ESSearch.BLL;
 using EsWeb.Models;
-using ESBP.BLL;
-using ESBP.Utility;
 using System.Xml.XPath;
-using cpXlCaseBook;
-using ESBP.Util;
-using ESBP.Enum;
-using ESBP.ClientServerCommon;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -625,6 +617,7 @@ namespace EsWeb.Utility.ESWebCore
             return bRes;
         }
         //extract 1 XlField unNull . in local all()
+#if false // copy: the built one stands in 011_ESWeb10
         private bool ValidNotNull_1(ref XlTable t, ref XlField fld, ref string pp, ref ArrayList errSpec)
         {
             cESParams Params = new cESParams();
@@ -691,11 +684,13 @@ namespace EsWeb.Utility.ESWebCore
             errSpec.Add(fvalue);
             return false;
         }
+#endif
         #endregion
 
         #region ===========received from CaseBookMgr2_AfterSave.cs====================
 
         //取得填充属性，包括保存前自动编号的字段
+#if false // copy: the built one stands in 011_ESWeb10
         private void Case_FillPropFromLocal1()
         {
             cESParams Params = new cESParams();
@@ -723,6 +718,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public void CalFormulasOnAutoIdsBeforeSave(ArrayList resArrV)
         {
 
@@ -782,11 +779,13 @@ namespace EsWeb.Utility.ESWebCore
                 resArrV.AddRange(mhResult.Values);
             }
         }
+#endif
 
         #endregion
 
         #region =====data validation==========app.cs================
 
+#if false // copy: the built one stands in 011_ESWeb10
         public void AppDataValidation(ref Dictionary<string, Dictionary<string, object>> arrResult)
         {
             Dictionary<string, ESWebDv> m_oDvList = m_oWebContentHelper.GetAllDvs(thisBook.kk);
@@ -806,7 +805,9 @@ namespace EsWeb.Utility.ESWebCore
                     }
                 }
         }
+#endif
         //当单元格变化时触发,更新dv状态
+#if false // copy: the built one stands in 011_ESWeb10
         public void CalDataValidation(ref Dictionary<string, Dictionary<string, object>> arrResult, int sh, int r, int c , string newVal =null)
         {
             // A cell without a validation leaves the result unchanged.
@@ -815,11 +816,13 @@ namespace EsWeb.Utility.ESWebCore
                 return;
             moCalculator.calDataValidation(xDV, ref arrResult, newVal);
         }
+#endif
         #endregion
 
         #region === original from Sign.cs in CasePlanFrm 批量拖入的签名信息在thisbook上有 SaveSign, 
 
         // 保存用户批量信息 
+#if false // copy: the built one stands in 011_ESWeb10
         public bool SaveSign()
         {
             // Existing signatures for this record are loaded only once and then reused on later
@@ -889,10 +892,12 @@ namespace EsWeb.Utility.ESWebCore
             }
             return true;
         }
+#endif
 
         #endregion
 
         #region ==== onSendMailFromServer,  =========original from Form1 ==
+#if false // copy: the built one stands in 011_ESWeb10
         public cRuleInsDTs GetRulesMail(CESType_FilterRule filter)
         {
             cRuleInsDTRepo ruleIns = new cRuleInsDTRepo();
@@ -904,7 +909,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return mailRules;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public string CreateRcFile(XmlElement moTpRootOld,string rootPath, bool saveCase, ref string err, string ruleIds, cTmp cTmp = null, bool returnWi = false)
         {
             cTmpRepo objTmp = new cTmpRepo();
@@ -990,6 +997,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             return rcfileTmp;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public void DeleteRcFile(string rootPath)
         {
             if (Directory.Exists(rootPath))
@@ -998,10 +1007,13 @@ namespace EsWeb.Utility.ESWebCore
                 Directory.Delete(rootPath, true);
             }
         }
+#endif
         #endregion
+#if false // copy: the built one stands in 011_ESWeb10
         public static void CheckInBook(ConnInfo thisConn, CaseBookInfo thisBook, bool removeBookFromSession = true)
         {
             CheckInBook(thisConn.m_stateForEsCore3, thisBook, removeBookFromSession, thisConn.localDba);
         }
+#endif
     }
 }

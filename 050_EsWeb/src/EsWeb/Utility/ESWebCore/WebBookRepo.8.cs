@@ -18,6 +18,7 @@ namespace EsWeb.Utility.ESWebCore
     {
         #region 静态方法
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 先解挂工单，然后删除session
         /// </summary>
@@ -107,7 +108,9 @@ namespace EsWeb.Utility.ESWebCore
 
             #endregion
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 删除所有工单表数据
         /// </summary>
@@ -125,7 +128,9 @@ namespace EsWeb.Utility.ESWebCore
                 conn.DeleteTable(tableName, condParams);
             }
         }
+#endif
         
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 根据当前域的附件情况绑定关联的字段
         /// </summary>
@@ -286,7 +291,9 @@ namespace EsWeb.Utility.ESWebCore
             #endregion
             return null;
         }
+#endif
         
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 保存照片资料
         /// </summary>
@@ -335,7 +342,9 @@ namespace EsWeb.Utility.ESWebCore
             
             m_oLocalDba.InsertTable(fileTabName, args);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取关联URL联动的选项型URL字段值
         /// </summary>
@@ -376,7 +385,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return fld.FldLinks.Item(fldLinkId);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取关联URL联动的文件路径URL字段值
         /// </summary>
@@ -387,7 +398,9 @@ namespace EsWeb.Utility.ESWebCore
             string para = string.Join("", linkPara.Select(t => { return t.fld + t.val; }));
             return rtLink.LinkToUrl+para;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取关联URL联动的URL字段值
         /// </summary>
@@ -436,7 +449,9 @@ namespace EsWeb.Utility.ESWebCore
                 return rtUrl + "&" + paraText;
             #endregion
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取传给翻译组件的参数
         /// </summary>
@@ -463,7 +478,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return dicParams;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal object[,] GetFldLinkParamArr(List<LinkPara> linkParams)
         {
             object[,] arrParamValue = new object[6, linkParams.Count];
@@ -478,7 +495,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return arrParamValue;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal List<LinkPara> GetFldLinkParam(ESRtFldLink rtLink, int r, int c)
         {
             ESRtTables rtTables = this.rtTables;
@@ -535,7 +554,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return linkParams;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal string GetVal(ESRtField f, CESEnum_TabStyle style, int r, int c)
         {
             int rr = r; int cc = c; int sheetIdx = f.SheetId - 1;
@@ -577,7 +598,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return item.v;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal bool SplitBarcodeText(int rtfId, int r, int c, string barcodeText, ref bool bHasOps, ref bool bExpanded)
         {
             if (m_conn.loginInfo.feature < 2)
@@ -720,7 +743,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal bool SetIdCardInfo(int rtfId, int r, int c, string IdCardInfo, ref bool bHasOps, ref bool bExpanded,ref int photoRtfId)
         {
             XlField fld = m_oTabs.GetFld(rtfId);
@@ -868,6 +893,7 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
         private bool IsInWorkDir(string path)
         {

@@ -6,17 +6,16 @@ using System.Xml;
 using System.Web.Script.Serialization;
 using Newtonsoft.Json;
 using System.IO;
-using ESBasic.Helpers;
 using System.Web;
 using ICSharpCode.SharpZipLib.Zip;
 using ESBasic;
-using ESBasic.Security;
 using EsWeb.Models;
 
 namespace EsWeb.Utility.ESWebCore
 {
     public partial class WebBookRepo : ESBaseObj
     {
+#if false // copy: the built one stands in 011_ESWeb10
         internal class CESType_FillProp
         {
             public int tId;
@@ -30,7 +29,9 @@ namespace EsWeb.Utility.ESWebCore
             public CESType_FillProp()
             { }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Merges a workbook submitted from the browser into this one. Tables are matched by
         /// LocalName, so every table in src must also exist here. Tables are grown first, then
@@ -201,6 +202,7 @@ namespace EsWeb.Utility.ESWebCore
 
             SetBindFldVal("");
         }
+#endif
 
         /// <summary>
         /// Returns the full path of an app-relative, URL-encoded path, or null when it resolves
@@ -217,6 +219,7 @@ namespace EsWeb.Utility.ESWebCore
             string full = Path.GetFullPath(Util.MapPath("~/" + HttpUtility.UrlDecode(src)));
             return full.StartsWith(root, StringComparison.OrdinalIgnoreCase) ? full : null;
         }
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Runs the actions one cell asks for. ps is 0-based. With sUseBy "second", only rules run,
         /// and they run without the rule event. Otherwise ps.auto bits select the actions: 1
@@ -377,5 +380,6 @@ namespace EsWeb.Utility.ESWebCore
                 CalDataValidation(ref this.mhResult, (int)sh, (int)r, (int)c, null);
             }
         }
+#endif
     }
 }

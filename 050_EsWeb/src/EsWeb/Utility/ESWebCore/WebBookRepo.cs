@@ -9,21 +9,15 @@ using System.Web;
 using System.Web.UI;
 using System.Data;
 using Newtonsoft.Json;
-using WazaBe.HoverZoom;
 using CLDBCommon;
 using ESCal3;
 using ESCore3;
-using ESJson;
-using System.Web.DataVisualization.Charting;
 using EsWeb.Models;
 using EsWeb.Utility;
 using System.Threading;
 using EsWeb.Utility.Im;
-using Utility;
 using System.IO;
-using ESWeb.ExcelHelper;
 
-using web;
 
 
 namespace EsWeb.Utility.ESWebCore
@@ -32,79 +26,174 @@ namespace EsWeb.Utility.ESWebCore
     {
         #region 成员变量
         
+#if false // copy: the built one stands in 011_ESWeb10
         const int kDpi = 96;  //csIgnoreThis 按 CreateRcFile(Xml.XmlElement xmlTpRoot, string dir, bool saveWi,ref string sTmpPath, ref string errMsg)函数的注解所需而定义的，要求与Excel给出的计算值一致，不能修改
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Points per inch. With kDpi, one point is 96/72 pixels, so 12pt is 16px.
         /// </summary>
         const int kPtPerInch = 72;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public CaseBookInfo thisBook;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public EsWeb.Models.XlBookData m_oXlBookData;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public ESCalculator moCalculator;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private cTmp m_oTmp;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private ESRtTables m_oESTabs;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private XlTables m_oTabs = null;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private cRules m_oRule = new cRules();
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private cRuleQrys m_oRuleQrys = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private cRules m_oRuleUpds = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal CESTypeConnState m_conn;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private Dictionary<string, string> m_hBarcodeTabs = new Dictionary<string, string>();
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moBkRoot = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moTsNode = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moWebContentRoot = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moCsRoot = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moCssRoot = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moTpRoot = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal XmlElement moTpRoot_old = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private XmlElement moOptions = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private XmlElement moChartsRoot = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private XmlElement moStsRoot = null;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private XmlElement moAutoFilter = null;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private IDBAccessor m_oLocalDba = null;
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         public ESFormat moFormat = null;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public ESFormat moIfFormat = null;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private IPushResult m_oPushResult;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public Dictionary<string, Dictionary<string, object>> mhResult;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private ESSignRcInfos m_oSignRcs;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private bool m_bExpended;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public string m_sFldsHasAuth;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public ESShareDocUpdStack m_oESShareDocUpdStack;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public DateTime m_dOpenTime;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public bool AppApplyConditionFormat;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private WebContentHelper m_oWebContentHelper;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private IDBAccessor _localDba;
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         private CESType_FillProp m_oFillProp;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public Dictionary<string, ESWebFormula> m_hFormulaCells = new Dictionary<string, ESWebFormula>();
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public ESWebAllFormula m_hAllFormula = new ESWebAllFormula();
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         const string cstHeaderHeight = "22px";
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         const string cstHeaderWidth = "38px";
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         const int cstRows = 0;   // Rows and each Row is separated by command
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         const int cstCols = 0;   // Rows and each Row is separated by command
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         const int cstWidthExcursion = 0;  // offset in vertical direction for hover zoom
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         const int cstHeightExcursion = 0;  // offset in horizontal direction for hover zoom
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         public override DBMSTypes DBMSType2
         {
             get;
             set;
         }
+#endif
 
 
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         public string TpXml
         {
             get {
@@ -112,7 +201,9 @@ namespace EsWeb.Utility.ESWebCore
                 return moTpRoot.OuterXml;
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public string TpXml_old
         {
             get
@@ -120,33 +211,43 @@ namespace EsWeb.Utility.ESWebCore
                 return moTpRoot_old.OuterXml;
             }
         }
+#endif
      
        
 
         
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal XlTables xlTables
         {
             get { return m_oTabs; }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         internal ESRtTables rtTables
         {
             get { return m_oESTabs; }
         }
+#endif
         
         
 
+#if false // copy: the built one stands in 011_ESWeb10
         public XlTables Tabs
         {
             get { return m_oTabs; }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal cRuleQrys RuleQrys
         {
             get { return m_oRuleQrys; }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public XmlElement BkRoot
         {
             get
@@ -154,22 +255,30 @@ namespace EsWeb.Utility.ESWebCore
                 return moBkRoot;
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public XmlElement GetTpRoot()
         {
             return moTpRoot;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public XmlElement GetTsNode()
         {
             return moTsNode;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal WebContentHelper moWebContentHelper
         {
             get {
                 return m_oWebContentHelper;
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 当前表单模板对象
         /// </summary>
@@ -177,8 +286,10 @@ namespace EsWeb.Utility.ESWebCore
         {
             get { return m_oESTabs; }
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         public CaseBookInfo GetBookProp
         {
             get
@@ -186,12 +297,14 @@ namespace EsWeb.Utility.ESWebCore
                 return thisBook;
             }
         }
+#endif
         #endregion
 
         //------------------------ 填充区 ---------------------------
 
         #region SetPushResult
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 设置推送结果
         /// </summary>
@@ -203,15 +316,19 @@ namespace EsWeb.Utility.ESWebCore
             // Setting a push result also starts a new, empty result map.
             mhResult = new Dictionary<string, Dictionary<string,object>>();
         }
+#endif
 
         #endregion
 
         #region initialize
+#if false // copy: the built one stands in 011_ESWeb10
         public WebBookRepo(CESTypeConnState conn)
         {
             Init(conn);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal CLDBCommon.IDBAccessor localDba
         {
             get
@@ -225,7 +342,9 @@ namespace EsWeb.Utility.ESWebCore
                 return _localDba;
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal XlCaseBook moBaseBook
         {
             get
@@ -243,9 +362,13 @@ namespace EsWeb.Utility.ESWebCore
                 return _moBaseBook;
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         XlCaseBook _moBaseBook;
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public WebBookRepo(CESTypeConnState conn, SessionCaseBook sessionBk, bool pCacheCellsChanged = false)
         {
             Init(conn);
@@ -278,8 +401,10 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void Init(CESTypeConnState conn)
         {
             m_oPushResult = new EsWebPushResult();
@@ -288,9 +413,11 @@ namespace EsWeb.Utility.ESWebCore
             DBMSType2 = conn.dbmsType;
             m_oWebContentHelper = new WebContentHelper(m_oLocalDba);
         }
+#endif
         #endregion
 
         #region  Save and Upd
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Saves the record and, unless saveTempWi is set, checks it in and notifies the next
         /// owners. It returns false with errMsg set on most failures.
@@ -451,10 +578,12 @@ namespace EsWeb.Utility.ESWebCore
             }
             return true;
         }
+#endif
 
 
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Queues the named pictures and links of this record onto the shared-document update
         /// stack. Nothing happens without a stack or when both name lists are empty.
@@ -563,9 +692,11 @@ namespace EsWeb.Utility.ESWebCore
             m_oESShareDocUpdStack.UpdStack = Newtonsoft.Json.JsonConvert.SerializeObject(sam);
 
         }
+#endif
 
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Sets task options for an editable work item. Read-only books, or books without a WiId,
         /// are left as they are. Flags are only ever set to true here, never cleared.
@@ -609,7 +740,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// Read-only wins over new, and new wins over query-only, when the caption prefix is
         /// chosen.
@@ -631,8 +764,10 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
         //打开传办任务记录
+#if false // copy: the built one stands in 011_ESWeb10
         public bool CaseOpen(string rcId, string wiId = "", bool onlyShowCompletedFlds = false, string lastKK = "", Dictionary<string, ArrayList> TransPara = null, bool IsReadOnly = true, bool isLink = false, bool isNotice = false, bool getFile = false, string localPath = "", bool ignoreNfsErr = false, bool forExport = false, cESM esm = null, bool enableShareDoc = false, bool noCheckAuth = false)
         {
             cOpenResult result = new cOpenResult();
@@ -784,6 +919,7 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
         //创建传办任务记录(未保存至Web，工作项办结或保存到web)
         /*
@@ -792,6 +928,7 @@ namespace EsWeb.Utility.ESWebCore
          2)下载模板到本地
          3)下载填报信息
         */
+#if false // copy: the built one stands in 011_ESWeb10
         public bool CaseNew(string rtId, string lastKK = "", Dictionary<string, ArrayList> TransPara = null, bool isLink = false,
             int userId = 0, int recentUseNum = 0, bool isWps = false, cESM esm = null, cUserTmpAcl userTmpAcl = null, int wftId=0)
         {
@@ -910,8 +1047,10 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void FillSignature()
         {
             try
@@ -988,17 +1127,22 @@ namespace EsWeb.Utility.ESWebCore
             {
             }
         }
+#endif
         #endregion
 
 
         #region Fields
 
+#if false // copy: the built one stands in 011_ESWeb10
         private ResourceManager mRm = Resources.res.ResourceManager;
+#endif
 
         #endregion
 
         #region chart
+#if false // copy: the built one stands in 011_ESWeb10
         private List<object> chartList = new List<object>();
+#endif
         #endregion chart
 
     }

@@ -8,11 +8,9 @@ using System.Xml;
 
 using CLDBCommon;
 using ESCore;
-using ESBasic.Helpers;
 using Newtonsoft.Json;
 using EsWeb.Models;
 using System.Resources;
-using ESBasic.Security;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -21,6 +19,7 @@ namespace EsWeb.Utility.ESWebCore
    /// </summary>
     public partial class WebBookRepo : ESBaseObj
     {
+#if false // copy: the built one stands in 011_ESWeb10
         internal void showData_1_(XlTable t, bool CallOnOpenCase = false, string flds = "", string formulaFlds = "",
             string lockFlds = "", bool callForDecode = false, bool isNullLock = false, bool isUnLock = false, bool appendUpdStack = false)
         {
@@ -120,11 +119,13 @@ namespace EsWeb.Utility.ESWebCore
 
             return;
         }
+#endif
 
        
 
         #region 相关方法:
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcOneCell_(ref bool valChged, EsWeb.Models.cell oCell, string v, XlField f, bool CallOnOpenCase,
               int sh, int r, int c, bool doLock = false, bool createdropdown = false, string sn = "", int mia = 0,
               bool doUnlock = false, bool clearDD = false, bool callForDecode = false, bool nullLock = false, bool unLock = false, bool appendUpdStack = false, bool fillFirstOp = false)
@@ -376,7 +377,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 处理值,如是从pushcell正常调用的话,去第1个参数中的有效值
         /// 推送数据时,数据表中的数据通过onOpenCase推送
@@ -557,14 +560,18 @@ namespace EsWeb.Utility.ESWebCore
             v = atxt;
 
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private bool thisBookIsNewOrTransWi_()
         {
             // && binds tighter than ||, so this is IsNew alone, or a non-empty WiId together with
             // a non-zero isFirst and IsNewWi.
             return this.thisBook.IsNew || this.thisBook.WiId != "" && this.thisBook.isFirst != 0 && this.thisBook.IsNewWi;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcCellInTab_(Dictionary<int, string> hFldsCss)
         {
             int j;
@@ -699,7 +706,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcCellInTab_setAtt_(int sh, int r, int c, XmlElement FNode, string expandRC = "00", string cssName = "", bool firstRow = true)
         {
             // r and c are 1-based.
@@ -854,8 +863,10 @@ namespace EsWeb.Utility.ESWebCore
             }//if null
 
         }
+#endif
        
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 将标准类型转换为web端的td的类型(自动填充)
         /// </summary>
@@ -905,7 +916,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return result;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void ProcCellInCs_()
         {
             var c = moCsRoot;
@@ -977,7 +990,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private void setMergeCell(int sheetNo, int r1, int c1, int r2, int c2)
         {
             var cs = this.m_oXlBookData.cells[sheetNo];
@@ -1049,16 +1064,20 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         private double Pt2Px(double v)
         {
             // This converts points to pixels at 96 DPI: 72 pt is 96 px, so 12 pt gives 16 px.
             return v / 72 * 96;
         }
+#endif
         #endregion
 
 
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         ///新建事件的影响:
         ///计算关系单元格:图表,格式条件,公式单元格
@@ -1098,7 +1117,9 @@ namespace EsWeb.Utility.ESWebCore
 
             this.ExpandForm(insertFlag, val, baseRc, tNNode, true, false, atFstRowBottom);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 判断当前表格是否可以在insertAt中删除行或列
         /// </summary>
@@ -1126,7 +1147,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return true;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// insertFlag-r行,c列
         /// insertRowNum拷贝多少行,
@@ -1260,6 +1283,7 @@ namespace EsWeb.Utility.ESWebCore
 
 
 		}
+#endif
 
 	}
 }

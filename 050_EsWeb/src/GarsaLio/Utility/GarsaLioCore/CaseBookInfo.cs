@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace GarsaLio.Utility.GarsaLioCore
+namespace EsWeb.Utility.ESWebCore
 {
     /// <summary>
     /// Per-cell size entry; BarcodeSize holds a list of these for one- and two-dimensional barcode

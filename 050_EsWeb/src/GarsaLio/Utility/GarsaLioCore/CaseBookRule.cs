@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace GarsaLio.Utility.GarsaLioCore
+namespace EsWeb.Utility.ESWebCore
 {
 	#region "CaseBookRule 办理状态中定义的规则"
 	/// <summary>

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 
-namespace GarsaLio.Utility.GarsaLioCore
+namespace EsWeb.Utility.ESWebCore
 {
 	public class GarsaLioPushResult : IPushResult
 	{

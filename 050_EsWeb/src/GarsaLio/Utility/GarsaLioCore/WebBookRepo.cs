@@ -6,17 +6,18 @@ using System.Xml;
 using System.Data;
 using CLDBCommon;
 using System.Net.Mail;
-using GarsaLio.Utility.GarsaLioCore;
+using EsWeb.Utility.ESWebCore;
 using System.IO;
 using System.Resources;
 using Newtonsoft.Json;
 using System.Drawing;
 using VD = System.Web.UI.DataVisualization.Charting;
 
-namespace GarsaLio.Utility.GarsaLioCore
+namespace EsWeb.Utility.ESWebCore
 {
   public partial class WebBookRepo : ESBaseObj
   {
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// Writes recognised (OCR) values into the tables bound to field rtfId, then refreshes the
     /// sheet, recalculates and runs rules. Part type 0 binds update one row chosen by the clicked
@@ -268,7 +269,9 @@ namespace GarsaLio.Utility.GarsaLioCore
 
       return true;
     }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// Records that signature SignId was applied to field fId in the book data. It also flags an
     /// already-loaded signature record for that field as changed so it gets saved.
@@ -302,6 +305,8 @@ namespace GarsaLio.Utility.GarsaLioCore
 
       return true;
     }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// Opens and deletes each case in order. It stops at the first failure and reports the error;
     /// cases already deleted earlier in the list stay deleted.
@@ -327,6 +332,8 @@ namespace GarsaLio.Utility.GarsaLioCore
       }
       return true;
     }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// 批量处理工作项目
     /// </summary>
@@ -355,7 +362,9 @@ namespace GarsaLio.Utility.GarsaLioCore
 
       return true;
     }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
     public bool Undo(string rcId, string wiId)
     {
       var cm = new cESM();
@@ -394,6 +403,8 @@ namespace GarsaLio.Utility.GarsaLioCore
       }
       return true;
     }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// Renders one sheet of a template to an image. Empty trailing rows and columns are trimmed,
     /// and the result is cropped to the drawn area plus a 20-pixel white margin. sheet = -1 means
@@ -701,7 +712,9 @@ namespace GarsaLio.Utility.GarsaLioCore
       image.Dispose();
       return target;
     }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// Loads a template into this object as a read-only book under a new random kk so that it can
     /// be previewed. It returns false when the template css is empty or "a", or is not valid XML.
@@ -848,6 +861,8 @@ namespace GarsaLio.Utility.GarsaLioCore
       return true;
 
     }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// 工作簿页面生成完成就合并单元格
     /// </summary>
@@ -889,7 +904,9 @@ namespace GarsaLio.Utility.GarsaLioCore
         }
       }
     }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
     private string GetPicOrLinkFile(string no, CESEnum_PicOrLink type)
     {
 
@@ -919,7 +936,9 @@ namespace GarsaLio.Utility.GarsaLioCore
       File.Copy(file, path);
       return path;
     }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// Stores a picture or link attachment row for cell (sh, r, c) of field fldId. Links go to
     /// case_link and also get display and fileName; everything else goes to case_pic.
@@ -948,6 +967,8 @@ namespace GarsaLio.Utility.GarsaLioCore
         m_oLocalDba.InsertTable("case_link", parm);
       }
     }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
     /// <summary>
     /// 当单元格为被合并单元格时获取合并的主单元格
     /// </summary>
@@ -961,6 +982,7 @@ namespace GarsaLio.Utility.GarsaLioCore
       var _cell = tab[r - 1 - cr][c - 1 - cc];
       return _cell;
     }
+#endif
 
   }
 }
