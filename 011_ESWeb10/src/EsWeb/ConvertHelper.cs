@@ -8,7 +8,7 @@ namespace EsWeb
     /// <summary>
     /// 类型转换器
     /// </summary>
-    public class ConvertHelper
+    public static class ConvertHelper
     {
         /// <summary>
         /// 将对象转换为string
@@ -84,7 +84,7 @@ namespace EsWeb
         /// </summary>
         /// <param name="obj">数字对象</param>
         /// <returns>返回转换后的Int值</returns>
-        public static int ToInt32(object obj)
+        public static int ToInt32(this object obj)
         {
             // Null becomes an empty string, so every numeric and boolean converter below fails to
             // parse it and returns zero or false instead of throwing.
@@ -122,7 +122,7 @@ namespace EsWeb
         /// </summary>
         /// <param name="obj">数字对象</param>
         /// <returns>返回转换后的Double值</returns>
-        public static double ToDouble(object obj)
+        public static double ToDouble(this object obj)
         {
             double result;
             // Parsed with the current culture, so the decimal separator follows the thread
@@ -164,7 +164,7 @@ namespace EsWeb
         /// </summary>
         /// <param name="obj">对象</param>
         /// <returns>返回转换后的Bool值</returns>
-        public static bool ToBoolean(object obj)
+        public static bool ToBoolean(this object obj)
         {
             bool result;
             // Only "true" or "false" in any letter case, with surrounding whitespace, parse; "1",
@@ -532,7 +532,7 @@ namespace EsWeb
         /// </summary>
         /// <typeparam name="T">目标类型</typeparam>
         /// <param name="str">json字符串</param>
-        public static T ToJsonObj<T>(string str)
+        public static T ToJsonObj<T>(this string str)
         {
             // Null or malformed JSON ends in a default or an exception from Json.NET; nothing is
             // caught here.

@@ -1,0 +1,733 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Configuration;
+using System.Data;
+using System.Drawing;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Security.Cryptography;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Web;
+using System.Web.Configuration;
+using System.Web.Hosting;
+using System.Xml;
+using CLDBCommon;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+
+namespace EsWeb.Models
+{
+    /// <summary>
+    /// The site's shared helpers: XML attributes, settings (the appSettings of Web.config), paths under the site,
+    /// record sets to tables and pages, and the small conversions the controllers share.
+    /// </summary>
+    public static class Util
+    {
+        public static readonly JsonSerializerSettings _jsonSerializerSettings = new JsonSerializerSettings
+        {
+            ReferenceLoopHandling = ReferenceLoopHandling.Ignore,
+            DateFormatString = "yyyy-MM-dd HH:mm:ss"
+        };
+
+        #region texts and settings
+
+        /// <summary>The text of key in rm, or dft when the table has none.</summary>
+        public static string GetString(System.Resources.ResourceManager rm, string key, string dft)
+        {
+            string s = null;
+            try { s = rm?.GetString(key); } catch (System.Resources.MissingManifestResourceException) { }
+            return string.IsNullOrEmpty(s) ? dft : s;
+        }
+
+        /// <summary>Puts the arguments in place of the '@' marks of fmt, in order.</summary>
+        public static string FmtRes(string fmt, params string[] args)
+        {
+            if (fmt == null) return "";
+            var sb = new StringBuilder();
+            int n = 0;
+            foreach (char ch in fmt)
+            {
+                if (ch == '@' && n < args.Length) sb.Append(args[n++]);
+                else sb.Append(ch);
+            }
+            return sb.ToString();
+        }
+
+        public static string GetSetting(string key, string dft = "")
+        {
+            var v = WebConfigurationManager.AppSettings[key];
+            return v ?? dft;
+        }
+
+        public static void WriteSetting(string key, string value)
+        {
+            var cfg = WebConfigurationManager.OpenWebConfiguration(HostingEnvironment.ApplicationVirtualPath ?? "~");
+            var settings = cfg.AppSettings.Settings;
+            if (settings[key] == null) settings.Add(key, value ?? "");
+            else settings[key].Value = value ?? "";
+            cfg.Save(ConfigurationSaveMode.Modified);
+            ConfigurationManager.RefreshSection("appSettings");
+        }
+
+        /// <summary>server.ini in the site's bin folder, the file the ES core reads its database from.</summary>
+        public static string GetServerIniPath()
+        {
+            return Path.Combine(HttpRuntime.BinDirectory ?? AppDomain.CurrentDomain.BaseDirectory, "server.ini");
+        }
+
+        #endregion
+
+        #region paths
+
+        public static string MapPath(string virtualPath)
+        {
+            var p = HostingEnvironment.MapPath(virtualPath);
+            if (p != null) return p;
+            return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, virtualPath.TrimStart('~', '/').Replace('/', Path.DirectorySeparatorChar));
+        }
+
+        /// <summary>A physical path under the site made relative to the site's root, with '/' separators.</summary>
+        public static string MakeRelative(this string path)
+        {
+            if (string.IsNullOrEmpty(path)) return "";
+            var root = MapPath("~/").TrimEnd('\\', '/');
+            var full = Path.GetFullPath(path);
+            if (full.StartsWith(root, StringComparison.OrdinalIgnoreCase))
+                full = full.Substring(root.Length);
+            return full.Replace('\\', '/').TrimStart('/');
+        }
+
+        /// <summary>The work folder of the session (chart/&lt;sesId&gt;), created on demand.</summary>
+        public static string SesWorkDir(CESTypeConnState st)
+        {
+            var dir = !string.IsNullOrEmpty(st.loginInfo.workDir) ? st.loginInfo.workDir : GetChartPath(st.loginInfo.sesId);
+            Directory.CreateDirectory(dir);
+            return dir;
+        }
+
+        public static string SesWorkVirtualDir(CESTypeConnState st)
+        {
+            return MakeRelative(SesWorkDir(st));
+        }
+
+        public static string GetChartPath(string name)
+        {
+            return Path.Combine(MapPath("~/chart"), name ?? "");
+        }
+
+        /// <summary>A file outside the site served by FileController.Img: imgs/dynamic/&lt;path in Base64url&gt;.</summary>
+        public static string DynamicImgPath(string physicalPath)
+        {
+            if (string.IsNullOrEmpty(physicalPath)) return "";
+            var b64 = Convert.ToBase64String(Encoding.UTF8.GetBytes(physicalPath)).TrimEnd('=').Replace('+', '-').Replace('/', '_');
+            return "imgs/dynamic/" + b64;
+        }
+
+        public static string DeDynamicImgPath(string dynamicPath)
+        {
+            if (string.IsNullOrEmpty(dynamicPath)) return "";
+            var s = dynamicPath.Substring(dynamicPath.LastIndexOf('/') + 1).Replace('-', '+').Replace('_', '/');
+            s = s.PadRight(s.Length + (4 - s.Length % 4) % 4, '=');
+            try { return Encoding.UTF8.GetString(Convert.FromBase64String(s)); }
+            catch (FormatException) { return ""; }
+        }
+
+        /// <summary>Uploads of these kinds can run on the server or in the browser and are refused.</summary>
+        public static bool IsForbiddonUploadFile(string fileName)
+        {
+            var ext = Path.GetExtension(fileName ?? "").TrimStart('.').ToLowerInvariant();
+            var forbidden = GetSetting("ForbiddenUploadExt", "asp,aspx,ashx,asmx,asa,cer,cdx,cshtml,vbhtml,config,exe,dll,bat,cmd,com,ps1,vbs,js,jsp,php,htm,html,shtml,svg");
+            return ext.Length > 0 && forbidden.Split(',').Any(e => e.Trim().Equals(ext, StringComparison.OrdinalIgnoreCase));
+        }
+
+        public static void Save(byte[] data, string path)
+        {
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(path)));
+            File.WriteAllBytes(path, data);
+        }
+
+        public static void DeleteOldFileInDir(string dir, int days = 1)
+        {
+            if (!Directory.Exists(dir)) return;
+            foreach (var f in Directory.GetFiles(dir))
+                if (File.GetLastWriteTime(f) < DateTime.Now.AddDays(-days))
+                    try { File.Delete(f); } catch (IOException) { }
+        }
+
+        public static string ReadImageExt(string fileName)
+        {
+            if (!File.Exists(fileName)) return "";
+            var head = new byte[8];
+            using (var fs = File.OpenRead(fileName)) fs.Read(head, 0, head.Length);
+            if (head[0] == 0xFF && head[1] == 0xD8) return "jpg";
+            if (head[0] == 0x89 && head[1] == 'P' && head[2] == 'N' && head[3] == 'G') return "png";
+            if (head[0] == 'G' && head[1] == 'I' && head[2] == 'F') return "gif";
+            if (head[0] == 'B' && head[1] == 'M') return "bmp";
+            return "";
+        }
+
+        #endregion
+
+        #region session
+
+        /// <summary>The key of the session's local (SQLite) database: the session id and the database name.</summary>
+        public static string localDbKey(CESTypeConnState st)
+        {
+            return st.loginInfo.sesId + " " + st.db;
+        }
+
+        public static string GetIp(HttpRequestBase request, ref string hostName)
+        {
+            var ip = request.Headers["X-Forwarded-For"];
+            if (!string.IsNullOrEmpty(ip)) ip = ip.Split(',')[0].Trim();
+            else ip = request.UserHostAddress;
+            hostName = request.UserHostName;
+            return ip;
+        }
+
+        /// <summary>Tells the ES server (the IM channel of the core) about an operation of this session.</summary>
+        public static void SendESMsg(CESTypeConnState st, CESEnum_IMesop op, string subject = "", string body = "")
+        {
+            cSendMessage.SendESMsg(op, subject, body, "", "", "", "", st.loginInfo.userId, st.loginInfo.sesId);
+        }
+
+        public static void AddLog(CESTypeConnState st, string funcName, string desc)
+        {
+            AddLog(st, new ESLogItem(funcName, desc, CESEnum_AppNo.Web));
+        }
+
+        public static void AddLog(CESTypeConnState st, ESLogItem item)
+        {
+            var repo = new ESLogRepo();
+            repo.Connect(st);
+            repo.Add(item);
+        }
+
+        /// <summary>The display fields the user chose for a list kind ("report", "working", "export" …), per template.</summary>
+        public static string GetShowField(CESType_UserOption opt, string kind, string rtId)
+        {
+            if (opt == null || string.IsNullOrEmpty(opt.ShowField)) return "";
+            try
+            {
+                var doc = new XmlDocument();
+                doc.LoadXml(opt.ShowField);
+                var node = doc.DocumentElement.SelectSingleNode(kind + (string.IsNullOrEmpty(rtId) ? "" : "[@rtId='" + rtId + "']"));
+                return node == null ? "" : (node.Attributes["flds"]?.Value ?? node.InnerText);
+            }
+            catch (XmlException) { return ""; }
+        }
+
+        #endregion
+
+        #region XML
+
+        public static void SetAttribute(XmlNode node, string name, object value)
+        {
+            ((XmlElement)node).SetAttribute(name, value == null ? "" : (value is bool b ? (b ? "1" : "0") : value is Enum ? ((int)value).ToString() : Convert.ToString(value, CultureInfo.InvariantCulture)));
+        }
+
+        public static string GetAttribute(XmlNode node, string name, string dft = "")
+        {
+            var a = node?.Attributes?[name];
+            return a == null ? dft : a.Value;
+        }
+
+        public static int GetAttributeInt(XmlNode node, string name, int dft = 0)
+        {
+            var a = node?.Attributes?[name];
+            return a != null && int.TryParse(a.Value, out var v) ? v : dft;
+        }
+
+        public static int Attr(XmlNode node, string name, int dft = 0)
+        {
+            return GetAttributeInt(node, name, dft);
+        }
+
+        public static int GetXmlAttrInt(XmlNode node, string name, int dft = 0)
+        {
+            var a = node?.Attributes?[name];
+            return a != null && double.TryParse(a.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (int)v : dft;
+        }
+
+        public static bool GetXmlAttrBool(XmlNode node, string name, bool dft = false)
+        {
+            var a = node?.Attributes?[name];
+            if (a == null) return dft;
+            var s = a.Value.Trim();
+            return s == "1" || s.Equals("true", StringComparison.OrdinalIgnoreCase) || (s != "0" && !s.Equals("false", StringComparison.OrdinalIgnoreCase) && dft);
+        }
+
+        public static string GetXmlAttrStr(XmlNode node, string name, string dft = "")
+        {
+            return GetAttribute(node, name, dft);
+        }
+
+        public static string getNodeAttr(this XmlElement node, string name, string dft = "")
+        {
+            return GetAttribute(node, name, dft);
+        }
+
+        public static string GetAttribute(this XmlNode node, string name)
+        {
+            return GetAttribute(node, name, "");
+        }
+
+        /// <summary>An XML text as a JSON object (attributes and child elements), for the client.</summary>
+        public static object ToXmlNode(string xml)
+        {
+            if (string.IsNullOrEmpty(xml)) return null;
+            var doc = new XmlDocument();
+            doc.LoadXml(xml);
+            return JObject.Parse(JsonConvert.SerializeXmlNode(doc.DocumentElement));
+        }
+
+        public static object ToJsonNode(string xml)
+        {
+            return ToXmlNode(xml);
+        }
+
+        #endregion
+
+        #region JSON and objects
+
+        /// <summary>The properties of a and b in one object; b's win.</summary>
+        public static object Mixin(this object a, object b)
+        {
+            var o = a == null ? new JObject() : JObject.FromObject(a, JsonSerializer.Create(_jsonSerializerSettings));
+            if (b != null) o.Merge(JObject.FromObject(b, JsonSerializer.Create(_jsonSerializerSettings)), new JsonMergeSettings { MergeArrayHandling = MergeArrayHandling.Replace });
+            return o;
+        }
+
+        public static T Clone<T>(T obj)
+        {
+            return JsonConvert.DeserializeObject<T>(JsonConvert.SerializeObject(obj, _jsonSerializerSettings));
+        }
+
+        public static List<T> Clone<T>(this List<T> list, bool deep = true)
+        {
+            return deep ? Clone<List<T>>(list) : new List<T>(list);
+        }
+
+        public static object ToJsonObj(string json)
+        {
+            return string.IsNullOrEmpty(json) ? null : JToken.Parse(json);
+        }
+
+        /// <summary>json with the named sections (dotted paths) taken from other.</summary>
+        public static string MergeJson(string json, string other, params string[] sections)
+        {
+            var a = string.IsNullOrEmpty(json) ? new JObject() : JObject.Parse(json);
+            var b = string.IsNullOrEmpty(other) ? new JObject() : JObject.Parse(other);
+            foreach (var path in sections)
+            {
+                var v = b.SelectToken(path);
+                var parts = path.Split('.');
+                JObject parent = a;
+                for (int i = 0; i < parts.Length - 1; i++)
+                {
+                    if (!(parent[parts[i]] is JObject next)) parent[parts[i]] = next = new JObject();
+                    parent = next;
+                }
+                if (v == null) parent.Remove(parts[parts.Length - 1]);
+                else parent[parts[parts.Length - 1]] = v.DeepClone();
+            }
+            return a.ToString(Newtonsoft.Json.Formatting.None);
+        }
+
+        public static object GetPropertyValue(object obj, string name)
+        {
+            var p = obj?.GetType().GetProperty(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+            if (p != null) return p.GetValue(obj);
+            var f = obj?.GetType().GetField(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+            return f?.GetValue(obj);
+        }
+
+        public static string Val(Enum e)
+        {
+            return Convert.ToInt32(e).ToString();
+        }
+
+        #endregion
+
+        #region strings and numbers
+
+        public static string ClearCrLf(string s)
+        {
+            return s == null ? "" : s.Replace("\r", "").Replace("\n", "");
+        }
+
+        public static string Md5(this string s)
+        {
+            using (var md5 = MD5.Create())
+                return string.Concat(md5.ComputeHash(Encoding.UTF8.GetBytes(s ?? "")).Select(b => b.ToString("x2")));
+        }
+
+        /// <summary>The MD5 of a file's bytes (of its name when nameOnly).</summary>
+        public static string ComputeMd5(string path, bool nameOnly = false)
+        {
+            if (nameOnly || !File.Exists(path)) return Md5(Path.GetFileName(path ?? ""));
+            using (var md5 = MD5.Create())
+            using (var fs = File.OpenRead(path))
+                return string.Concat(md5.ComputeHash(fs).Select(b => b.ToString("x2")));
+        }
+
+        public static int IntVal(object o)
+        {
+            if (o == null || o is DBNull) return 0;
+            if (o is int i) return i;
+            return double.TryParse(o.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, out var d) ? (int)d : 0;
+        }
+
+        public static int ToInt(this string s, int dft = 0)
+        {
+            return int.TryParse(s, out var v) ? v : dft;
+        }
+
+        public static double ParseDftDouble(object o, double dft = 0)
+        {
+            if (o == null) return dft;
+            var s = o is JValue jv ? Convert.ToString(jv.Value, CultureInfo.InvariantCulture) : o.ToString();
+            return double.TryParse(s, NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? v : dft;
+        }
+
+        public static string DftDoubleString(double d)
+        {
+            return d.ToString(CultureInfo.InvariantCulture);
+        }
+
+        public static bool IsNumeric(object o)
+        {
+            return o != null && double.TryParse(o.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, out _);
+        }
+
+        public static bool IsDate(object o)
+        {
+            return o != null && DateTime.TryParse(o.ToString(), out _);
+        }
+
+        /// <summary>A date as the serial number spreadsheets use (days since 1899-12-30); other text stays.</summary>
+        public static string dateToNumStr(string v)
+        {
+            return DateTime.TryParse(v, out var d) ? d.ToOADate().ToString(CultureInfo.InvariantCulture) : v;
+        }
+
+        public static int Pt2Px(float pt)
+        {
+            return (int)Math.Round(pt * 96 / 72);
+        }
+
+        public static double Px2Pt(double px)
+        {
+            return px * 72 / 96;
+        }
+
+        public static bool ItemExists(string list, string item, string sep = ",")
+        {
+            return !string.IsNullOrEmpty(list) && list.Split(new[] { sep }, StringSplitOptions.None).Contains(item);
+        }
+
+        public static bool HasIntersection(string a, string b, string sep = ",")
+        {
+            if (string.IsNullOrEmpty(a) || string.IsNullOrEmpty(b)) return false;
+            var s = new HashSet<string>(a.Split(new[] { sep }, StringSplitOptions.RemoveEmptyEntries));
+            return b.Split(new[] { sep }, StringSplitOptions.RemoveEmptyEntries).Any(s.Contains);
+        }
+
+        public static List<KeyValuePair<string, string>> ToKeyValuePair(string s, string itemSep, string kvSep)
+        {
+            var list = new List<KeyValuePair<string, string>>();
+            if (string.IsNullOrEmpty(s)) return list;
+            foreach (var item in s.Split(new[] { itemSep }, StringSplitOptions.RemoveEmptyEntries))
+            {
+                int i = item.IndexOf(kvSep, StringComparison.Ordinal);
+                list.Add(i < 0 ? new KeyValuePair<string, string>(item, "") : new KeyValuePair<string, string>(item.Substring(0, i), item.Substring(i + kvSep.Length)));
+            }
+            return list;
+        }
+
+        public static string SafeUrl(string s)
+        {
+            return HttpUtility.UrlEncode(s ?? "");
+        }
+
+        /// <summary>Drops the characters of ignore (a field's formatting characters, such as thousands separators) from value.</summary>
+        public static void IgnoreChar(string ignore, ref string value)
+        {
+            if (string.IsNullOrEmpty(ignore) || string.IsNullOrEmpty(value)) return;
+            foreach (var ch in ignore) value = value.Replace(ch.ToString(), "");
+        }
+
+        public static string ToRgbString(string oleColor)
+        {
+            if (!int.TryParse(oleColor, out var c)) return oleColor;
+            return string.Format("rgb({0},{1},{2})", c & 0xFF, (c >> 8) & 0xFF, (c >> 16) & 0xFF);
+        }
+
+        /// <summary>A size limit such as "500", "500K" or "2M" in bytes (0 for none).</summary>
+        public static long GetFileSizeLimit(string s)
+        {
+            if (string.IsNullOrWhiteSpace(s)) return 0;
+            s = s.Trim().ToUpperInvariant();
+            long mul = s.EndsWith("M") ? 1024 * 1024 : s.EndsWith("K") ? 1024 : 1;
+            return double.TryParse(s.TrimEnd('M', 'K', 'B'), NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (long)(v * mul) : 0;
+        }
+
+        /// <summary>The comparison operator of a condition written as text (=, &gt;, like …) or as its number.</summary>
+        public static CESEnum_CompOp GetOp(string op)
+        {
+            if (int.TryParse(op, out var n)) return (CESEnum_CompOp)n;
+            return Enum.TryParse(op, true, out CESEnum_CompOp v) ? v : default(CESEnum_CompOp);
+        }
+
+        /// <summary>The key words of a search box as the core's like string (words joined by spaces, quotes dropped).</summary>
+        public static string ToKeywordFilter(this string kw)
+        {
+            if (string.IsNullOrWhiteSpace(kw)) return "";
+            return string.Join(" ", kw.Replace("'", "").Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries));
+        }
+
+        /// <summary>The group filter the client posts (XML, or empty) as the core takes it.</summary>
+        public static string ToGroupFilter(this string grp)
+        {
+            return string.IsNullOrWhiteSpace(grp) ? "" : grp.Trim();
+        }
+
+        #endregion
+
+        #region tables
+
+        /// <summary>The rows of a record set as a DataTable; the fields named in linkFlds are kept as text.</summary>
+        public static DataTable ToDataTable(this IESRecordset rs, IEnumerable<string> linkFlds = null)
+        {
+            var dt = new DataTable();
+            if (rs == null) return dt;
+            int n = rs.fieldCount;
+            for (int i = 0; i < n; i++)
+            {
+                var name = rs.get_fieldName(i);
+                if (!dt.Columns.Contains(name)) dt.Columns.Add(name, typeof(object));
+            }
+            while (!rs.eof)
+            {
+                var row = dt.NewRow();
+                for (int i = 0; i < n && i < dt.Columns.Count; i++)
+                {
+                    var v = rs.fields(i);
+                    row[i] = v ?? DBNull.Value;
+                }
+                dt.Rows.Add(row);
+                rs.MoveNext();
+            }
+            return dt;
+        }
+
+        /// <summary>One page of a table with its total, as the lists of the client read it.</summary>
+        public static object MakeDataPage(DataTable dt, int page, int size, int total, object extra = null)
+        {
+            var result = new Dictionary<string, object>
+            {
+                { "rows", dt },
+                { "page", page },
+                { "size", size },
+                { "total", total }
+            };
+            return extra == null ? result : Mixin(result, extra);
+        }
+
+        /// <summary>The rows of table (k, v, fk) as a tree: each node { id, text, children }.</summary>
+        public static List<object> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
+        {
+            var nodes = dt.Rows.Cast<DataRow>().Select(r => new
+            {
+                id = Convert.ToString(r[key]),
+                text = Convert.ToString(r[text]),
+                pid = dt.Columns.Contains(parent) ? Convert.ToString(r[parent]) : "",
+                children = new List<object>()
+            }).ToList();
+            var byId = nodes.GroupBy(x => x.id).ToDictionary(g => g.Key, g => g.First());
+            var roots = new List<object>();
+            foreach (var n in nodes)
+            {
+                if (!string.IsNullOrEmpty(n.pid) && n.pid != n.id && byId.TryGetValue(n.pid, out var p)) p.children.Add(n);
+                else roots.Add(n);
+            }
+            return roots;
+        }
+
+        /// <summary>The first sheet (or the named one) of a workbook as a table; the first row names the columns when header.</summary>
+        public static DataTable ExcelToDataTable(string path, string sheetName = null, bool header = true)
+        {
+            var dt = new DataTable();
+            NPOI.SS.UserModel.IWorkbook wb;
+            using (var fs = File.OpenRead(path)) wb = NPOI.SS.UserModel.WorkbookFactory.Create(fs);
+            var sh = string.IsNullOrEmpty(sheetName) ? wb.GetSheetAt(0) : wb.GetSheet(sheetName);
+            if (sh == null) return dt;
+            var fmt = new NPOI.SS.UserModel.DataFormatter();
+            int first = sh.FirstRowNum;
+            var head = sh.GetRow(first);
+            if (head == null) return dt;
+            for (int c = 0; c < head.LastCellNum; c++)
+            {
+                var name = header ? fmt.FormatCellValue(head.GetCell(c)) : "";
+                if (string.IsNullOrEmpty(name) || dt.Columns.Contains(name)) name = "Column" + (c + 1);
+                dt.Columns.Add(name);
+            }
+            for (int r = header ? first + 1 : first; r <= sh.LastRowNum; r++)
+            {
+                var row = sh.GetRow(r);
+                if (row == null) continue;
+                var dr = dt.NewRow();
+                for (int c = 0; c < dt.Columns.Count; c++) dr[c] = fmt.FormatCellValue(row.GetCell(c));
+                dt.Rows.Add(dr);
+            }
+            return dt;
+        }
+
+        #endregion
+
+        #region images
+
+        public static Image Resize(Image image, int w, int h)
+        {
+            var bm = new Bitmap(w, h);
+            using (var g = Graphics.FromImage(bm)) g.DrawImage(image, 0, 0, w, h);
+            image.Dispose();
+            return bm;
+        }
+
+        public static string ToBase64ImgData(byte[] b)
+        {
+            return "data:image/png;base64," + Convert.ToBase64String(b ?? new byte[0]);
+        }
+
+        /// <summary>Shrinks a picture file (at lower JPEG quality, then smaller) until it is at most maxBytes.</summary>
+        public static bool CompressImage(string path, long maxBytes)
+        {
+            if (maxBytes <= 0 || !File.Exists(path)) return false;
+            if (new FileInfo(path).Length <= maxBytes) return true;
+            var codec = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders().First(c => c.FormatID == System.Drawing.Imaging.ImageFormat.Jpeg.Guid);
+            Image img;
+            using (var fs = File.OpenRead(path)) img = Image.FromStream(new MemoryStream(new BinaryReader(fs).ReadBytes((int)fs.Length)));
+            for (long q = 80; q >= 10; q -= 10)
+            {
+                var ps = new System.Drawing.Imaging.EncoderParameters(1);
+                ps.Param[0] = new System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, q);
+                var ms = new MemoryStream();
+                img.Save(ms, codec, ps);
+                if (ms.Length <= maxBytes || q == 10)
+                {
+                    img.Dispose();
+                    File.WriteAllBytes(path, ms.ToArray());
+                    return ms.Length <= maxBytes;
+                }
+            }
+            return false;
+        }
+
+        #endregion
+
+        #region cache files and pushes
+
+        /// <summary>Sets (or adds) one property of a cell's pushed information.</summary>
+        public static void AppendProp(Dictionary<string, object> info, string key, object value)
+        {
+            info[key] = value;
+        }
+
+        /// <summary>
+        /// Keeps a file for a later download under token (a new key when token is empty) and returns the key. The bytes
+        /// come from ms, or the file stays at path; progress runs 0–100 while a file is made, -1 when that failed (err).
+        /// </summary>
+        public static string SaveFile(UserCache cache, Stream ms, string name, string contentType, string token,
+            int progress = 100, string msg = "", string err = "", string path = "")
+        {
+            if (string.IsNullOrEmpty(token)) token = Guid.NewGuid().ToString("N");
+            var file = cache.Get<CacheFile>(token) ?? new CacheFile();
+            if (!string.IsNullOrEmpty(name)) file.Name = name;
+            if (!string.IsNullOrEmpty(contentType)) file.ContentType = contentType;
+            if (ms != null)
+            {
+                ms.Position = 0;
+                var buf = new MemoryStream();
+                ms.CopyTo(buf);
+                file.Content = buf.ToArray();
+            }
+            if (!string.IsNullOrEmpty(path)) file.Path = path;
+            file.Progress = progress;
+            file.Message = msg;
+            file.Error = err;
+            cache.Set(token, file);
+            return token;
+        }
+
+        /// <summary>The state of a cached file for the client: its key, name, progress and error.</summary>
+        public static object FileResult(UserCache cache, string token)
+        {
+            var file = cache.Get<CacheFile>(token);
+            if (file == null) return new { tk = token, progress = -1, err = "" };
+            return new { tk = token, name = file.Name, progress = file.Progress, msg = file.Message, err = file.Error };
+        }
+
+        /// <summary>The entries of a zip as name → bytes.</summary>
+        public static Dictionary<string, byte[]> UnZipFile(Stream ms)
+        {
+            var files = new Dictionary<string, byte[]>();
+            ms.Position = 0;
+            using (var zip = new ICSharpCode.SharpZipLib.Zip.ZipFile(ms) { IsStreamOwner = false })
+            {
+                foreach (ICSharpCode.SharpZipLib.Zip.ZipEntry e in zip)
+                {
+                    if (!e.IsFile) continue;
+                    using (var s = zip.GetInputStream(e))
+                    {
+                        var buf = new MemoryStream();
+                        s.CopyTo(buf);
+                        files[e.Name] = buf.ToArray();
+                    }
+                }
+            }
+            return files;
+        }
+
+        #endregion
+
+        #region fields
+
+        /// <summary>The ADO.NET type of a core base type.</summary>
+        public static Type AdoType(CESEnum_BaseType bt)
+        {
+            switch (bt)
+            {
+                case CESEnum_BaseType.esBaseTypeNum: return typeof(double);
+                case CESEnum_BaseType.esBaseTypeDate: return typeof(DateTime);
+                default: return typeof(string);
+            }
+        }
+
+        /// <summary>A column name as the system field is spelled (sysRcId …), whatever case the database gave it.</summary>
+        public static string GetSysFldNameIgnoreCase(string name)
+        {
+            foreach (var n in Enum.GetNames(typeof(CESEnum_SysFld)).Concat(Enum.GetNames(typeof(CESEnum_SysFld_WebApi))))
+                if (n.Equals(name, StringComparison.OrdinalIgnoreCase)) return n;
+            return name;
+        }
+
+        /// <summary>The name of the list, tree or other data source a mobile form field takes its input from.</summary>
+        public static string GetInputDsName(RtFld fld)
+        {
+            return fld?.UiProp?.InputDsName ?? "";
+        }
+
+        /// <summary>The text fmt with its '@' marks filled in order (as FmtRes).</summary>
+        public static string RmFunc(string fmt, params string[] args)
+        {
+            return FmtRes(fmt, args);
+        }
+
+        #endregion
+    }
+}
