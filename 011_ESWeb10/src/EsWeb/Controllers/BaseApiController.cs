@@ -63,6 +63,8 @@ namespace EsWeb.Controllers
             throw new ApiException(err, msg);
         }
         //正常返回
+        /// <summary>The site root, before paths that the client gives relative to it.</summary>
+        protected const string Redirect_Host = "~/";
         protected ApiResult Api()
         {
             return Api(0, null);

@@ -425,7 +425,7 @@ namespace EsWeb.Controllers
 							return ret;
 						}
 
-						url = ServerFilePathToUrl(filePath2);
+						url = Util.MakeRelative(filePath2);
 						return ret = Api(new
 						{
 							zx = true,
@@ -475,7 +475,7 @@ namespace EsWeb.Controllers
                     }
                     if (kind == CESEnum_BaseType.Pic)
 					{
-						url = ServerFilePathToUrl(filePath2);
+						url = Util.MakeRelative(filePath2);
 					}
 					else if (kind == CESEnum_BaseType.File)
 					{
@@ -526,7 +526,7 @@ namespace EsWeb.Controllers
 					path = ""
 				});
 			}
-			displayPath = ServerFilePathToUrl(filePath);
+			displayPath = Util.MakeRelative(filePath);
 			return Api(new
 			{
 				url = Util.MakeRelative(filePath),
@@ -620,7 +620,7 @@ namespace EsWeb.Controllers
 						{
 							fname = ze.Name,
 							fsize = ze.Size,
-							fpath = ServerFilePathToUrl(Pubfunc.FileSpec(st.loginInfo.workDir + Path.DirectorySeparatorChar + path, ze.Name))
+							fpath = Util.MakeRelative(Pubfunc.FileSpec(st.loginInfo.workDir + Path.DirectorySeparatorChar + path, ze.Name))
 						});
 						if (!System.IO.File.Exists(path2))
 						{//保存文件
@@ -652,7 +652,7 @@ namespace EsWeb.Controllers
 					var fs = Directory.GetFiles(st.loginInfo.workDir, linkno + "_*");
 					if (fs.Length > 0)
 					{
-						return Api(new { fpath = ServerFilePathToUrl(fs[0]) });
+						return Api(new { fpath = Util.MakeRelative(fs[0]) });
 					}
 				}
 				cESM pRepo = new cESM();
@@ -663,7 +663,7 @@ namespace EsWeb.Controllers
 				{
 					EchoError(pRepo);
 				}
-				var url = ServerFilePathToUrl(sp);
+				var url = Util.MakeRelative(sp);
 				return Api(new { fpath = url });
 
 			}

@@ -207,7 +207,7 @@ namespace EsWeb.Controllers {
 			// Stored icon properties take priority over the icon path.
 			IconProp ipop = string.IsNullOrWhiteSpace(func.IconProp) ? null : func.IconProp.ToJsonObj<IconProp>();
 			// Only icons under the chart folder are turned into URLs; any other path is blanked.
-			func.Icon = func.Icon.Contains("chart") ? ServerFilePathToUrl(func.Icon) : "";
+			func.Icon = func.Icon.Contains("chart") ? Util.MakeRelative(func.Icon) : "";
 			var esm = new cESM();
 			esm.Connect(this.thisConn.m_stateForEsCore3);
 			// Records this query as recently used by the current user.

@@ -326,7 +326,7 @@ namespace EsWeb.Controllers
                                     rtId = isModule ? "" : s.RtId,
                                     qryId = isModule ? s.RtId : "",
                                     id = s.RtId,
-                                    icon = iconProp != null ? iconProp.icon : ServerFilePathToUrl(s.Icon, false),
+                                    icon = iconProp != null ? iconProp.icon : Util.MakeRelative(s.Icon, false),
                                     iconProp = iconProp != null ? iconProp.iconProp : null,
                                     style = s.Style,
                                     link = s.Link

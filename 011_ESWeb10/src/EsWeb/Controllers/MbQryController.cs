@@ -186,7 +186,7 @@ namespace EsWeb.Controllers
                                     picName = model.QryData.GetPicFldPath(allFlds2[ri.RtfId]);
                                     if (!string.IsNullOrEmpty(picName))
                                     {
-                                        picName = ServerFilePathToUrl(Util.MapPath(Redirect_Host + picName));
+                                        picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
                                     }
                                 }
                                 else if (ri.BaseType == (int)CESEnum_BaseType._File || iType == (int)CESEnum_SpecialBaseType._Flowchart)
@@ -194,7 +194,7 @@ namespace EsWeb.Controllers
                                     picName = model.QryData.GetLinkFldPath(allFlds2[ri.RtfId]);
                                     if (!string.IsNullOrEmpty(picName))
                                     {
-                                        picName = ServerFilePathToUrl(Util.MapPath(Redirect_Host + picName));
+                                        picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
                                     }
                                     if (!string.IsNullOrEmpty(picName))
                                     {
@@ -275,7 +275,7 @@ namespace EsWeb.Controllers
                                         picName = model.QryData.GetPicFldPath(val);
                                         if (!string.IsNullOrEmpty(picName))
                                         {
-                                            picName = ServerFilePathToUrl(Util.MapPath(Redirect_Host + picName));
+                                            picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
                                         }
                                     }
                                     else if (ri.BaseType == (int)CESEnum_BaseType._File || iType == (int)CESEnum_SpecialBaseType._Flowchart)
@@ -285,7 +285,7 @@ namespace EsWeb.Controllers
                                             picName = model.QryData.GetLinkFldPath(val);
                                             if (!string.IsNullOrEmpty(picName))
                                             {
-                                                picName = ServerFilePathToUrl(Util.MapPath(Redirect_Host + picName));
+                                                picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
                                             }
                                             if (!string.IsNullOrEmpty(picName))
                                             {

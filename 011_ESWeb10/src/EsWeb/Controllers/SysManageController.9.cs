@@ -33,13 +33,13 @@ namespace EsWeb.Controllers
             {
                 if (!string.IsNullOrWhiteSpace(selIds) && !m_repository.Resend(selIds))
                 {
-                    return Api(ErrorType.Error, mRm.GetString("R84212"));
+                    return Api(ApiResultType.Error, mRm.GetString("R84212"));
                 }
                 res = m_repository.SendWaitingEmail("", out retMsg);
             }
             if (!res)
             {
-                return Api(ErrorType.Error, retMsg);
+                return Api(ApiResultType.Error, retMsg);
             }
 
             return Api();
@@ -154,7 +154,7 @@ namespace EsWeb.Controllers
                 sms.RegionCode = esSmSetting.RegionCode;
                 if (!sms.Init())
                 {
-                    return Api(ErrorType.Error, sms.ErrNumber + " :SmsModem-init " + sms.ErrDesc);
+                    return Api(ApiResultType.Error, sms.ErrNumber + " :SmsModem-init " + sms.ErrDesc);
                 }
             }
             else
@@ -203,7 +203,7 @@ namespace EsWeb.Controllers
                     else
                     {
                         esSmsQ.UpdateSendSm(oMsg);
-                        return Api(ErrorType.Error, "send fail, userName:" + oMsg.UserName + ", ErrDesc: " + oMsg.ErrDesc);
+                        return Api(ApiResultType.Error, "send fail, userName:" + oMsg.UserName + ", ErrDesc: " + oMsg.ErrDesc);
                     }
                 }
             }
@@ -229,7 +229,7 @@ namespace EsWeb.Controllers
                 return StartSendSms(m_repository);
             }
 
-            return Api(ErrorType.Error, "Resend fail");
+            return Api(ApiResultType.Error, "Resend fail");
         }
 
         #endregion
@@ -401,7 +401,7 @@ namespace EsWeb.Controllers
             m_repository.SaveLog(logFile);
             if (!File.Exists(logFile))
             {
-                return Api(ErrorType.Error, "save-log fail");
+                return Api(ApiResultType.Error, "save-log fail");
             }
             return Api(Util.MakeRelative(logFile));
         }
@@ -635,7 +635,7 @@ namespace EsWeb.Controllers
 
             if (!File.Exists(logFile))
             {
-                return Api(ErrorType.Error, "save-log fail");
+                return Api(ApiResultType.Error, "save-log fail");
             }
             return Api(Util.MakeRelative(logFile));
         }

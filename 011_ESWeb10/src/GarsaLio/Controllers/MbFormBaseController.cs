@@ -92,7 +92,7 @@ namespace EsWeb.Controllers
                 }
 
                 path = path + ".png";
-                func.ESWaterMarking.WaterMarking.ImagePath = ServerFilePathToUrl(path);
+                func.ESWaterMarking.WaterMarking.ImagePath = Util.MakeRelative(path);
             }
             else
             {
@@ -407,7 +407,7 @@ namespace EsWeb.Controllers
                         // for P01.jpg. Only the original's extension is checked here, not whether
                         // the "_1" file exists.
                         string file = no + "_1" + Path.GetExtension(files[0]);
-                        exists.Add(no, ServerFilePathToUrl(WorkDir + Path.DirectorySeparatorChar + file));
+                        exists.Add(no, Util.MakeRelative(WorkDir + Path.DirectorySeparatorChar + file));
                     }
                 }
                 catch
@@ -426,7 +426,7 @@ namespace EsWeb.Controllers
                     // The downloaded file name is rewritten to its "_1" variant in the same way as
                     // the local hits above.
                     dic[n] = Path.GetFileNameWithoutExtension(dic[n]) + "_1" + Path.GetExtension(dic[n]);
-                    exists.Add(n, ServerFilePathToUrl(WorkDir + Path.DirectorySeparatorChar + dic[n]));
+                    exists.Add(n, Util.MakeRelative(WorkDir + Path.DirectorySeparatorChar + dic[n]));
                 }
             }
 
