@@ -1267,6 +1267,9 @@ public enum CESEnum_SysId : int {
     BasePic = SysIdPicNo,
     BaseAttachment = SysIdLinkNo,
     taskSche = SysIdAutoTaskId,
+    // Other spellings of these members in the web site (EsWeb).
+    RangeId = SysIdMbRangeId,
+    mbrange = SysIdMbRangeId,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,
