@@ -122,7 +122,7 @@ namespace EsWeb
         {
             return Utility.CacheHelper.Get<CESType_AclRule>(() =>
             {
-                var rep = new Repository.ESGlobalSafeRepo();
+                var rep = new ESGlobalSafeRepo();
                 rep.Connect(thisConn.m_stateForEsCore3);
                 var o = rep.GetAclRule();
                 if (o == null)
@@ -151,9 +151,9 @@ namespace EsWeb
             string key3 = string.Format("{0}_{1}_{2}_{3}", st.db, st.loginInfo.userId, st.loginInfo.sesId, "cBoDgn");
             return Utility.CacheHelper.Get<cBOs>(() =>
             {
-                var rep = new Repository.cBORepo();
+                var rep = new cBORepo();
                 rep.Connect(thisConn.m_stateForEsCore3);
-                DEFINE.CESType_FilterObj fo = new DEFINE.CESType_FilterObj()
+                CESType_FilterObj fo = new CESType_FilterObj()
                 {
                     OpType = -1,
                     ObjTypes = "1,2,6",
@@ -161,14 +161,14 @@ namespace EsWeb
                     rtClassId = 0,
                 };
                 var cbos =rep.GetAllForDesigner(fo);
-                var rep2 = new Repository.ESQryRepo();
+                var rep2 = new ESQryRepo();
                 rep2.Connect(st);
                 var quries = rep2.GetAll(false, "", false);
 
                 // 取出文件夹和查询型流程ESQryId
                 foreach (var t in cbos)
                 {
-                    if (t.ObjType==DEFINE.CESEnum_objType.ESCotObjType_Qry)
+                    if (t.ObjType==CESEnum_objType.ESCotObjType_Qry)
                     {
                         var q = quries.FirstOrDefault(it => it.ObjId == t.ObjId);
                         if (q!=null)

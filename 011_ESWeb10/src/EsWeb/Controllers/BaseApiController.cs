@@ -78,7 +78,7 @@ namespace EsWeb.Controllers
         {
             return Api(ret, msg, null, 0);
         }
-        protected ApiResult Api(int ret, string msg, object data, int code)
+        protected ApiResult Api(int ret, string msg, object data, int code = 0)
         {
             return new ApiResult { ret = ret, msg = msg, data = data, code = code };
         }

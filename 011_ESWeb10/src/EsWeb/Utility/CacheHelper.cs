@@ -26,7 +26,7 @@ namespace EsWeb.Utility
             var apps = WebCache.Get<cESApplications>();
             if (apps == null || upd)
             {
-                var rep = new Repository.ESApplicationRepo();
+                var rep = new ESApplicationRepo();
                 rep.Connect(st);
                 apps = rep.GetAll();
                 if (apps == null)
@@ -72,7 +72,7 @@ namespace EsWeb.Utility
             var o = upd ? null : WebCache.Get<ESHome>(st.db);
             if (o == null)
             {
-                var rep = new Repository.ESHomeRepo();
+                var rep = new ESHomeRepo();
                 rep.Connect(st);
                 o = rep.GetOne(true, false);
                 WebCache.Set<ESHome>(st.db, o,5);
@@ -136,7 +136,7 @@ namespace EsWeb.Utility
             }
             if (tmpNos.Count > 0)
             {
-                var rep = new Repository.cRepCaseRepo();
+                var rep = new cRepCaseRepo();
                 rep.Connect(st);
                 CLDBCommon.IESRecordset ds = rep.GetCaseLinkByLinkNos(string.Join(",", tmpNos.ToArray()));
                 if (rep.ErrNumber != 0)
@@ -177,7 +177,7 @@ namespace EsWeb.Utility
             }
             if (tmpNos.Count > 0)
             {
-                var rep = new Repository.ESCasePic();
+                var rep = new ESCasePic();
                 rep.Connect(st);
                 var dic = rep.GetThumbAndOriToLocal(string.Join(",", tmpNos.ToArray()),st.SesWorkDir(), getOri);
                 if (rep.ErrNumber != 0)
@@ -205,7 +205,7 @@ namespace EsWeb.Utility
                 return file;
             }
 
-            var rep = new Repository.ESCasePic();
+            var rep = new ESCasePic();
             rep.Connect(st);
             file = rep.GetPicFile(no);
             if (rep.ErrNumber != 0)
@@ -228,7 +228,7 @@ namespace EsWeb.Utility
             if (rtNames == null)
             {
                 rtNames = new Dictionary<string, string>();
-                var rep = new Repository.cTmpRepo();
+                var rep = new cTmpRepo();
                 rep.Connect(st);
                 var tmps = rep.GetAll(st.loginInfo.userId, 0, false, false, false);
                 if (rep.ErrNumber != 0)
@@ -257,7 +257,7 @@ namespace EsWeb.Utility
             var dt = update ? null: WebCache.Get<DataTable>(preFix + "STD:" + stdId.ToString());
             if (dt == null)
             {
-                var rep = new Repository.ESStdDropdownRepo();
+                var rep = new ESStdDropdownRepo();
                 rep.Connect(st);
                 var ss = rep.GetOne(stdId);
                 if (ss == null)
@@ -287,7 +287,7 @@ namespace EsWeb.Utility
 
             if(incVer)
             {
-                var rep = new Repository.cTmpRepo();
+                var rep = new cTmpRepo();
                 rep.Connect(st);
                 if (!rep.IncrementVer(rtId))
                 {

@@ -215,7 +215,7 @@ namespace EsWeb.Utility
         /// <summary>
         /// A stored value that is not a boxed int throws InvalidCastException.
         /// </summary>
-        public static int GetInt32(this HttpSessionStateBase session, string key, int defaultVal)
+        public static int GetInt32(this HttpSessionStateBase session, string key, int defaultVal = 0)
         {
             if (session[key] != null)
             {
@@ -325,7 +325,7 @@ namespace EsWeb.Utility
 
         public static string Addr(this IWebSocketConnection socket)
         {
-            return socket.Addr;
+            return socket.ConnectionInfo.ClientIpAddress + ":" + socket.ConnectionInfo.ClientPort;
         }
 
         public static Stream OpenReadStream(this HttpPostedFileBase file)

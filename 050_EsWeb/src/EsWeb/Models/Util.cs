@@ -102,7 +102,7 @@ namespace EsWeb.Models
         }
 
         /// <summary>The work folder of the session (chart/&lt;sesId&gt;), created on demand.</summary>
-        public static string SesWorkDir(CESTypeConnState st)
+        public static string SesWorkDir(this CESTypeConnState st)
         {
             var dir = !string.IsNullOrEmpty(st.loginInfo.workDir) ? st.loginInfo.workDir : GetChartPath(st.loginInfo.sesId);
             Directory.CreateDirectory(dir);
