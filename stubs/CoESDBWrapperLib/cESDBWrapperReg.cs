@@ -11,6 +11,10 @@ namespace CoESDBWrapperLib_x64
         bool RegVerLogin(string serverIniInfo, string db, string clnVersion, out string serverVersion);
         string ESAddSession(string sessionInfo);
         bool D6D7BD26(out int year, out int month, out int day);
+        bool A1F34FD4(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal,
+            int isWeb, string sesId, string clnVersion, out int feature, out int un, out int licType);
+        bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
+            int isLocal, int isWeb, string language);
     }
 
     public class cESDBWrapperRegClass : cESDBWrapperReg
@@ -43,6 +47,25 @@ namespace CoESDBWrapperLib_x64
         public bool D6D7BD26(out int year, out int month, out int day)
         {
             year = month = day = 0;
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The edition of the database (its features, licensed users and licence type): refuses.</summary>
+        public bool A1F34FD4(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal,
+            int isWeb, string sesId, string clnVersion, out int feature, out int un, out int licType)
+        {
+            feature = 0;
+            un = 0;
+            licType = -1;
+            Refuse();
+            return false;
+        }
+
+        /// <summary>A bare connect through the wrapper, for its error text: refuses.</summary>
+        public bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
+            int isLocal, int isWeb, string language)
+        {
             Refuse();
             return false;
         }

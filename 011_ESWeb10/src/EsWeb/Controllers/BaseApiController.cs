@@ -1333,7 +1333,7 @@ namespace EsWeb.Controllers
             MakeJWT("");
 
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, ESCore3.CESEnum_IMesop.Open, "", "");
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.Open, "", "");
 
             // 启动心跳侦测线程
             StartCheckConnThread();
