@@ -729,5 +729,50 @@ namespace EsWeb.Models
         }
 
         #endregion
+
+        #region web book cells (sheets, rows and columns counted from 1, as in the template)
+
+        public static cell GetCell(List<List<List<cell>>> cells, int sh, int r, int c)
+        {
+            return sh >= 1 && sh <= cells.Count ? GetCell(cells[sh - 1], r, c) : null;
+        }
+
+        public static cell GetCell(List<List<cell>> rows, int r, int c)
+        {
+            return r >= 1 && r <= rows.Count ? GetCell(rows[r - 1], c) : null;
+        }
+
+        public static cell GetCell(this List<cell> row, int c)
+        {
+            return row != null && c >= 1 && c <= row.Count ? row[c - 1] : null;
+        }
+
+        public static List<cell> GetRow(this List<List<cell>> rows, int r)
+        {
+            return r >= 1 && r <= rows.Count ? rows[r - 1] : null;
+        }
+
+        /// <summary>Puts a cell at row r, column c, adding empty rows and cells up to it.</summary>
+        public static void SetCell(List<List<cell>> rows, int r, int c, cell value)
+        {
+            while (rows.Count < r) rows.Add(new List<cell>());
+            var row = rows[r - 1];
+            while (row.Count < c) row.Add(new cell());
+            row[c - 1] = value;
+        }
+
+        /// <summary>Inserts a row so that it becomes row r.</summary>
+        public static void InsertRow(this List<List<cell>> rows, int r, List<cell> row)
+        {
+            rows.Insert(Math.Max(0, Math.Min(r - 1, rows.Count)), row);
+        }
+
+        /// <summary>Inserts a cell so that it becomes column c.</summary>
+        public static void InsertCell(this List<cell> row, int c, cell value)
+        {
+            row.Insert(Math.Max(0, Math.Min(c - 1, row.Count)), value);
+        }
+
+        #endregion
     }
 }
