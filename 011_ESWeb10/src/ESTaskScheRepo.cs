@@ -100,7 +100,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             // Each branch sets logAppName, taskDesc, isSucceed and userId, and moves pt to the
             // task's next time. Enterprise-only branches leave isSucceed false when feature <= 0,
             // so those rows end in State 2.
-            if (m_oSche.m_itType == CESEnum_AutoTaskType.AutoBackup)
+            if (m_oSche.m_itType == CESEnum_AutoTaskType.BackupDB)
             {
                 logAppName = ResourceExternal.LoadResString(54613, "");
                 ESBKPlanRepo bkPlanRepo = new ESBKPlanRepo();
@@ -131,7 +131,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 执行本次发起任务
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.AutoLaunch)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.WfDeadline)
             {
                 logAppName = ResourceExternal.LoadResString(54614, "");
                 // 企业版功能判断
@@ -261,7 +261,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 执行本次统计任务
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.AutoRmd)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.TmpRmd)
             {
                 logAppName = ResourceExternal.LoadResString(54615, "");
                 // 企业版功能判断
@@ -297,7 +297,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 删除数据
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.AutoDeleteData)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.DelData)
             {
                 logAppName = ResourceExternal.LoadResString(54616, "");
                 ESDelTaskRepo repo = new ESDelTaskRepo();
@@ -323,7 +323,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 临时智能提醒
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.TmpSmartRemind)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.TmpRmd)
             {
                 logAppName = "Tmp-Smart-Remind";
                 // 企业版功能判断
@@ -358,7 +358,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 同步LDAP
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.SyncLDAP || m_oSche.m_itType == CESEnum_AutoTaskType.SyncLDAPSSO)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.Ldap || m_oSche.m_itType == CESEnum_AutoTaskType.Ldap)
             {
                 logAppName = ResourceExternal.LoadResString(54617, "");
                 // 企业版功能判断
@@ -391,7 +391,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 定时重存表单
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.ReSave)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.Resave)
             {
                 string tmpLogAppName = ResourceExternal.LoadResString("R54620", "定时重存表单");
                 logAppName = tmpLogAppName; //"定时重存表单";
@@ -438,7 +438,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 计划初始化数据
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.InitDataPlan)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.InitData)
             {
                 string tmpLogAppName = ResourceExternal.LoadResString("R54621", "定时初始化数据");
                 logAppName = tmpLogAppName; //"定时初始化数据";
@@ -471,7 +471,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 数据维护
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.RepairDataAppPlan)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.RepairData)
             {
                 string tmpLogAppName = ResourceExternal.LoadResString("R54622", "定时修复数据");
                 logAppName = tmpLogAppName; //"定时修复数据";
@@ -502,7 +502,7 @@ internal class ESTaskScheRepo : BaseDBOperator
             }
             #endregion
             #region 定时日志备份
-            else if (m_oSche.m_itType == CESEnum_AutoTaskType.LogBK)
+            else if (m_oSche.m_itType == CESEnum_AutoTaskType.BackupLog)
             {
                 logAppName = ResourceExternal.LoadResString("R54623", "定时日志备份");
                 ESLogBKPlanRepo bkPlanRepo = new ESLogBKPlanRepo();
@@ -597,7 +597,7 @@ internal class ESTaskScheRepo : BaseDBOperator
     {
         // The system id is allocated before the checks below, so one id is used even when nothing
         // gets inserted.
-        int schId = DBHelper.GetSysId(m_oConnState, CESEnum_SysId.taskSche, 1);
+        int schId = DBHelper.GetSysId(m_oConnState, CESEnum_SysId.SysIdAutoTaskId, 1);
 
         cESParams paras = new cESParams();
         paras.SetInt(0, "TaskId", tId);

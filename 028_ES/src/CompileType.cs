@@ -61,9 +61,6 @@ public enum CESEnum_AttchFldType : int {
     None = 0,
     ComputeFld = 1,
     JoinFld = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    Expr = ComputeFld,
-    Link = JoinFld,
 }
 /// <summary>
 /// There is no 1, so Unknown 0 and BackupDB 2 are the lowest defined values.
@@ -84,36 +81,6 @@ public enum CESEnum_AutoTaskType : int {
     RepairData = 13,
     BackupLog = 14,
     SysLog = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    none = Unknown,
-    AutoBackup = BackupDB,
-    AFPlan = AutoFill,
-    clockfill = AutoFill,
-    CESETDataCopy = AutoFill,
-    AutoDeleteData = DelData,
-    DataDel = DelData,
-    SyncLDAP = Ldap,
-    SyncLDAPSSO = Ldap,
-    FlowSynPerson = AppSync,
-    FlowSynWork = AppSync,
-    FormSynRelation = AppSync,
-    transfermsg = AppSync,
-    FlowReset = WfDeadline,
-    AutoLaunch = WfDeadline,
-    trigex = WfDeadline,
-    AutoRmd = TmpRmd,
-    FormReminder = TmpRmd,
-    TmpSmartRemind = TmpRmd,
-    tmpRmdTasks = TmpRmd,
-    ReSave = Resave,
-    ResaveReport = Resave,
-    rsvTasks = Resave,
-    TmpDesignFixed = Resave,
-    InitDataPlan = InitData,
-    initDataTasks = InitData,
-    RepairDataAppPlan = RepairData,
-    RepairRelation = RepairData,
-    LogBK = BackupLog,
 }
 public enum CESEnum_BGImgLayout : int {
     Tile = 1,
@@ -121,8 +88,6 @@ public enum CESEnum_BGImgLayout : int {
     Stretch = 3,
     Zoom = 4,
     Fill = 5,
-    // Other spellings of these members in the web site (EsWeb).
-    LayoutFill = Fill,
 }
 /// <summary>
 /// The values are powers of two so scopes can be combined with bitwise OR, for example OptLog |
@@ -160,99 +125,6 @@ public enum CESEnum_BaseType : int {
     esBaseTypeLink = 7,
     esBaseTypeNText = 8,
     esBaseTypeFpTmp = 11,
-    // Other spellings of these members in the web site (EsWeb).
-    Bt_Number = esBaseTypeNum,
-    CESEnum_MACRO_TYPE_FLOAT = esBaseTypeNum,
-    Double = esBaseTypeNum,
-    ES_int = esBaseTypeNum,
-    EsBFT_AutoNumber = esBaseTypeNum,
-    EsBFT_Num = esBaseTypeNum,
-    FloatNum = esBaseTypeNum,
-    Int = esBaseTypeNum,
-    Integer = esBaseTypeNum,
-    Money = esBaseTypeNum,
-    Number = esBaseTypeNum,
-    Numeric = esBaseTypeNum,
-    _Num = esBaseTypeNum,
-    cesNum = esBaseTypeNum,
-    dtInteger = esBaseTypeNum,
-    dtNumeric = esBaseTypeNum,
-    esTypeFloat = esBaseTypeNum,
-    shuzi = esBaseTypeNum,
-    TrueOrFalse = esBaseTypeNum,
-    cesBoolean = esBaseTypeNum,
-    dtBoolean = esBaseTypeNum,
-    EsBFT_Char = esBaseTypeString,
-    MixedString = esBaseTypeString,
-    TEXT = esBaseTypeString,
-    Text = esBaseTypeString,
-    cesString = esBaseTypeString,
-    dtString = esBaseTypeString,
-    StdEnum = esBaseTypeString,
-    FillSelect = esBaseTypeString,
-    SelfRef = esBaseTypeString,
-    JkField = esBaseTypeString,
-    juan = esBaseTypeString,
-    EnGuid = esBaseTypeString,
-    Collection = esBaseTypeString,
-    Bt_Date = esBaseTypeDate,
-    CESEnum_MACRO_TYPE_DATE = esBaseTypeDate,
-    Date = esBaseTypeDate,
-    DateTime = esBaseTypeDate,
-    ES_date = esBaseTypeDate,
-    EsBFT_DateTime = esBaseTypeDate,
-    Time = esBaseTypeDate,
-    _Date = esBaseTypeDate,
-    cESDate = esBaseTypeDate,
-    cESEventDate = esBaseTypeDate,
-    cESTime = esBaseTypeDate,
-    cesDate = esBaseTypeDate,
-    cesTime = esBaseTypeDate,
-    dtDateTime = esBaseTypeDate,
-    eDate = esBaseTypeDate,
-    esTypeDateTime = esBaseTypeDate,
-    riqi = esBaseTypeDate,
-    t_date = esBaseTypeDate,
-    BasePic = esBaseTypePic,
-    Bitmap_type = esBaseTypePic,
-    Bt_Pic = esBaseTypePic,
-    ESPICTURE = esBaseTypePic,
-    EsBFT_Image = esBaseTypePic,
-    Image = esBaseTypePic,
-    PIC = esBaseTypePic,
-    Photo = esBaseTypePic,
-    Pic = esBaseTypePic,
-    Picture = esBaseTypePic,
-    _Img = esBaseTypePic,
-    cesImage = esBaseTypePic,
-    esTypePic = esBaseTypePic,
-    ftPic = esBaseTypePic,
-    gsImgBin = esBaseTypePic,
-    image = esBaseTypePic,
-    Blob = esBaseTypePic,
-    ET_Binary = esBaseTypePic,
-    t_blob = esBaseTypePic,
-    GOLE = esBaseTypePic,
-    Attch = esBaseTypeLink,
-    BaseAttachment = esBaseTypeLink,
-    Bt_Link = esBaseTypeLink,
-    ESLINK = esBaseTypeLink,
-    FILE = esBaseTypeLink,
-    File = esBaseTypeLink,
-    LinkFile = esBaseTypeLink,
-    Link_type = esBaseTypeLink,
-    Link = esBaseTypeLink,
-    _File = esBaseTypeLink,
-    cesFile = esBaseTypeLink,
-    cesFileMulti = esBaseTypeLink,
-    esTypeInterlink = esBaseTypeLink,
-    es_filevideo = esBaseTypeLink,
-    ftAnnex = esBaseTypeLink,
-    ES_memo = esBaseTypeNText,
-    Memo = esBaseTypeNText,
-    RichText = esBaseTypeNText,
-    dtMemo = esBaseTypeNText,
-    FLOW = esBaseTypeNText,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -323,11 +195,6 @@ public enum CESEnum_CrossTabShowType : int {
     ByDataCount = 0,
     ByRowCol = 1,
     ByCol = ByRowCol,
-    // Other spellings of these members in the web site (EsWeb).
-    Report = ByDataCount,
-    Cross = ByRowCol,
-    List = ByCol,
-    RowsNoTotal = ByCol,
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
@@ -429,16 +296,10 @@ public enum CESEnum_DsType : int {
     AppDb = 0,
     ForeignDB = 1,
     Apphisdb = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    cesdtDataSet = AppDb,
-    ESDST_INGREDS = ForeignDB,
-    cesdtValSet = Apphisdb,
 }
 public enum CESEnum_DynamicLayout : int {
     Flat = 0,
     Compant = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    DynamicMenu = Compant,
 }
 public enum CESEnum_ErrLevel : int {
     general = 0,
@@ -468,14 +329,6 @@ public enum CESEnum_ErrType : int {
     ParameterError = ProgramErr,
     DataErr = DBErr,
     DBUKError = DBErr,
-    // Other spellings of these members in the web site (EsWeb).
-    DEFAULT = Customed,
-    UNSPECIFIED = Customed,
-    user_define = Customed,
-    Paramerter = ProgramErr,
-    ConnErr = DBErr,
-    db = DBErr,
-    WEB = ESWebCore,
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.
@@ -490,18 +343,6 @@ public enum CESEnum_ExportFileType : int {
     WordOrExcelOnly = 0,
     PdfOnly = 1,
     All = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    Excel = WordOrExcelOnly,
-    FILE_TYPE_EXCEL = WordOrExcelOnly,
-    DocOnly = WordOrExcelOnly,
-    OnlyWord = WordOrExcelOnly,
-    TableOnly = WordOrExcelOnly,
-    HTML = WordOrExcelOnly,
-    OnlyPdf = PdfOnly,
-    expf_PDF = PdfOnly,
-    Both = All,
-    BothFormat = All,
-    expf_PDF_EXCEL = All,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
@@ -577,8 +418,6 @@ public enum CESEnum_IMmsgOp : int {
 public enum CESEnum_IMmsgType : int {
     msgGeneral = 0,
     msgEsop = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    IMmTcpCtl = msgEsop,
 }
 public enum CESEnum_IdPartType : int {
     FixText = 1,
@@ -624,9 +463,6 @@ public enum CESEnum_ImQSendState : int {
     notSend = 0,
     succ = 1,
     err = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    ESUMS_NOSend = notSend,
-    MQSS_WaitSend = notSend,
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_ImQSourceType : int {
@@ -664,8 +500,6 @@ public enum CESEnum_ImQTarget : int {
     client = 0,
     app = 1,
     all = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    CESWeb0 = client,
 }
 /// <summary>
 /// client, wx, ding and fs are single bits and can be OR-ed, for example wx | ding = 6. all is 0
@@ -679,11 +513,6 @@ public enum CESEnum_ImQTargetEnable : int {
     wx = 2,
     ding = 4,
     fs = 8,
-    // Other spellings of these members in the web site (EsWeb).
-    Client = client,
-    Ding = ding,
-    Fs = fs,
-    WX = wx,
 }
 public enum CESEnum_JoinType : int {
     autoJoin = 0,
@@ -709,27 +538,6 @@ public enum CESEnum_KeyName : int {
     esByWxUserId = 7,
     esByWxMiniOpenId = 8,
     esByFsUserId = 9,
-    // Other spellings of these members in the web site (EsWeb).
-    ID = esById,
-    Id = esById,
-    id = esById,
-    tmpId = esById,
-    sknCmdId = esById,
-    Name = esbyname,
-    esKN_Name = esbyname,
-    Login = esbylogin,
-    LoginName = esbylogin,
-    USER_LogName = esbylogin,
-    esKN_LoginName = esbylogin,
-    Alias = esByAlias,
-    CESEnum_KEY_RTID = esByRt,
-    KeyRtId = esByRt,
-    RtID = esByRt,
-    RtId = esByRt,
-    rtId = esByRt,
-    sknRt_Id = esByRt,
-    RtNameId = esByRt,
-    RtFill = esByRt,
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -739,12 +547,6 @@ public enum CESEnum_ListGrpType : int {
     GrpNone = 0,
     GrpSelf = 1,
     GrpOther = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    NonGrpWithTreeFld = GrpNone,
-    GrpByFld = GrpSelf,
-    GrpByTree = GrpSelf,
-    Dtl = GrpOther,
-    SubTable = GrpOther,
 }
 public enum CESEnum_LocType : int {
     other = 0,
@@ -756,13 +558,6 @@ public enum CESEnum_LogType : int {
     UserOperation = 1,
     ErrorOccur = 2,
     Backup = 3,
-    // Other spellings of these members in the web site (EsWeb).
-    EsLog_UpdateData = UserOperation,
-    LOGTYPE_TEMPLATE_OPT = UserOperation,
-    UserOp = UserOperation,
-    ltCommon = UserOperation,
-    操作 = UserOperation,
-    btDowLst = Backup,
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
@@ -820,8 +615,6 @@ public enum CESEnum_LoginType : int {
 public enum CESEnum_MbFirstPage : int {
     Work = 0,
     Todo = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    tpTodo = Todo,
 }
 public enum CESEnum_MenuStyle : int {
     standard = 0,
@@ -832,9 +625,6 @@ public enum CESEnum_MgrType : int {
     none = 1,
     specificRD = 2,
     specificUser = 3,
-    // Other spellings of these members in the web site (EsWeb).
-    MGRROLE = InheritFromRole,
-    MGRUSER = specificUser,
 }
 public enum CESEnum_ModemType : int {
     isGSM = 0,
@@ -844,9 +634,6 @@ public enum CESEnum_MpMenuType : int {
     url = 0,
     list = 1,
     form = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    DoFlow = form,
-    QryObj = list,
 }
 public enum CESEnum_NodeOpType : int {
     opNone = 0,
@@ -855,18 +642,11 @@ public enum CESEnum_NodeOpType : int {
     opToWeb = 3,
     opRunApp = 4,
     opToMap = 5,
-    // Other spellings of these members in the web site (EsWeb).
-    None = opNone,
-    OpenBanner = opToBannerItem,
-    OpenUrl = opToWeb,
-    RunProgram = opRunApp,
 }
 public enum CESEnum_NoticeType : int {
     esNtGeneral = 0,
     esNtManual = 1,
     esNtAuto = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    AppMsg = esNtAuto,
 }
 public enum CESEnum_OCRType : int {
     VatInvoice = 0,
@@ -875,18 +655,6 @@ public enum CESEnum_OrdType : int {
     eOrderByNone = 0,
     eOrderByAsc = 1,
     eOrderByDesc = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    None = eOrderByNone,
-    Item = eOrderByNone,
-    ASC = eOrderByAsc,
-    Asc = eOrderByAsc,
-    CESAsc = eOrderByAsc,
-    OT_Asc = eOrderByAsc,
-    otAsc = eOrderByAsc,
-    CESDesc = eOrderByDesc,
-    Dec = eOrderByDesc,
-    Desc = eOrderByDesc,
-    OT_Desc = eOrderByDesc,
 }
 public enum CESEnum_OuterLinkPara : int {
     loginName = 1,
@@ -895,33 +663,17 @@ public enum CESEnum_PicOrLink : int {
     none = 0,
     ePic = 1,
     eLink = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    es_CodingTable = none,
-    R_PIC = ePic,
-    cPic = ePic,
-    es_Pic = ePic,
-    图片 = ePic,
-    cLink = eLink,
-    es_Link = eLink,
-    连接 = eLink,
 }
 public enum CESEnum_PromptPrint : int {
     SaveNoPrint = 0,
     SaveExcelPrint = 1,
     SaveDefPrint = 2,
     noneAutoPrint = SaveNoPrint,
-    // Other spellings of these members in the web site (EsWeb).
-    No = noneAutoPrint,
 }
 public enum CESEnum_ProtectType : int {
     noProtect = 0,
     protectAll = 1,
     protectPartial = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    No = noProtect,
-    WholeBook = protectAll,
-    protectall = protectAll,
-    protectconfig = protectPartial,
 }
 /// <summary>
 /// The numbers identify stored password formats, so keep existing values unchanged or saved
@@ -958,10 +710,6 @@ public enum CESEnum_ShowDoneWi : int {
     all = 0,
     none = 1,
     timescope = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    Always = all,
-    NoShow = none,
-    ShowClose = timescope,
 }
 public enum CESEnum_SmState : int {
     smAll = 0,
@@ -970,9 +718,6 @@ public enum CESEnum_SmState : int {
     smSucc = 2,
     smFail = 3,
     smRecv = 4,
-    // Other spellings of these members in the web site (EsWeb).
-    CESWaitSend = smwait,
-    SS_WaitSend = smwait,
 }
 public enum CESEnum_SmType : int {
     smWi = 1,
@@ -1020,9 +765,6 @@ public enum CESEnum_StatisticPos : int {
     BelowTable = 0,
     AboveTable = 1,
     Leading = AboveTable,
-    // Other spellings of these members in the web site (EsWeb).
-    bottom = BelowTable,
-    right = Leading,
 }
 public enum CESEnum_StatisticType : int {
     All = 0,
@@ -1052,8 +794,6 @@ public enum CESEnum_StdFldOp : int {
 public enum CESEnum_StdFormControlType : int {
     Checkbox = 0,
     Radiobox = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    XRelation = Checkbox,
 }
 public enum CESEnum_StdListQryType : int {
     Like = 0,
@@ -1086,8 +826,6 @@ public enum CESEnum_SyncDirection : int {
     Main2Sub = 1,
     Sub2Main = 2,
     Both = All,
-    // Other spellings of these members in the web site (EsWeb).
-    Begin = All,
 }
 public enum CESEnum_SyncQueueOp : int {
     Add = 0,
@@ -1115,8 +853,6 @@ public enum CESEnum_SyncRole : int {
     All = -1,
     Publisher = 0,
     Subscriber = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    Dist = Publisher,
 }
 public enum CESEnum_SyncScheState : int {
     Unexec = 0,
@@ -1127,10 +863,6 @@ public enum CESEnum_SyncScheState : int {
 public enum CESEnum_Syncop : int {
     esopRegist = 0,
     esopChangeServerName = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    AppReg = esopRegist,
-    enum_getaddr = esopRegist,
-    SubUpd = esopChangeServerName,
 }
 public enum CESEnum_SysFld : int {
     sysRcId = 0,
@@ -1141,9 +873,6 @@ public enum CESEnum_SysFld : int {
     sysChanged = 5,
     sysRtId = 6,
     sysCreTime = 7,
-    // Other spellings of these members in the web site (EsWeb).
-    Code_rcId = sysRcId,
-    Identity = sysRcId,
 }
 public enum CESEnum_SysFld_WebApi : int {
     sysUpdTime = 0,
@@ -1259,17 +988,6 @@ public enum CESEnum_SysId : int {
     SysIdFsApp = 95,
     SysIdWebApiSetting = 96,
     SysIdOAuthToken = 97,
-    // Other spellings of these members in the web site (EsWeb).
-    NONE = none,
-    CES_Normal = none,
-    esdepts = SysIdDeptId,
-    Role = SysIdRoleId,
-    BasePic = SysIdPicNo,
-    BaseAttachment = SysIdLinkNo,
-    taskSche = SysIdAutoTaskId,
-    // Other spellings of these members in the web site (EsWeb).
-    RangeId = SysIdMbRangeId,
-    mbrange = SysIdMbRangeId,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,
@@ -1288,95 +1006,6 @@ public enum CESEnum_TabStyle : int {
     byRow = 2,
     byCol = 3,
     cross = 4,
-    // Other spellings of these members in the web site (EsWeb).
-    CES_Undefine = unknown,
-    Undefine = unknown,
-    未指定 = unknown,
-    Main = unknown,
-    Entity = unknown,
-    Single = simple,
-    SingleRecord = simple,
-    STYLE_SINGLE = simple,
-    cnsTab_Single = simple,
-    en_tabstyle_single = simple,
-    tstSingle = simple,
-    tsOneRow = simple,
-    one = simple,
-    Form = simple,
-    form = simple,
-    cotForm = simple,
-    cotForm4 = simple,
-    Fixed = simple,
-    Cell = simple,
-    Float = simple,
-    TabularForm = simple,
-    NoRecTable = simple,
-    Ts_1_R = simple,
-    eStand_Save = simple,
-    cnsTab_Header = simple,
-    en_tabstyle_head = simple,
-    Row = byRow,
-    Horizontal = byRow,
-    horizontal = byRow,
-    Horizon = byRow,
-    StyleHorizontal = byRow,
-    horTable = byRow,
-    tsTableH = byRow,
-    tsHorizonRecord = byRow,
-    CES_2dTableH = byRow,
-    bsHorz = byRow,
-    bsHorzLine = byRow,
-    en_tabstyle_row = byRow,
-    erts_RowStack = byRow,
-    TopToBottom = byRow,
-    DownwardTable = byRow,
-    Grd_FixRow = byRow,
-    Ts_R_Area = byRow,
-    RowExCol = byRow,
-    tstLinear = byRow,
-    tstTable = byRow,
-    tsDataTable = byRow,
-    cotTable = byRow,
-    StyleList = byRow,
-    Style_List = byRow,
-    SimpleList = byRow,
-    EnMutiRecordGrid = byRow,
-    ExpandableTable = byRow,
-    Horizontal_DetailListView = byRow,
-    cesTabStyleData = byRow,
-    Ts_N_RC = byRow,
-    母子型 = byRow,
-    bsGroup = byRow,
-    Vertical = byCol,
-    vertical = byCol,
-    StyleVertical = byCol,
-    verTable = byCol,
-    tsTableV = byCol,
-    tsVerticalRecord = byCol,
-    CES_2dTableV = byCol,
-    bsVert = byCol,
-    en_tabstyle_col = byCol,
-    erts_ColumnStack = byCol,
-    LeftToRight = byCol,
-    Grd_FixCol = byCol,
-    Grd_FreeCol = byCol,
-    Ts_C_Area = byCol,
-    ColExRow = byCol,
-    tsColumn = byCol,
-    VSTAB = byCol,
-    Top_DetailHordeView = byCol,
-    CrossTable = cross,
-    crossTable = cross,
-    Style_Cross = cross,
-    cesTabStyleCross = cross,
-    tstCrosswise = cross,
-    tsTwoDirRecord = cross,
-    CrossBody = cross,
-    CrossColHead = cross,
-    CrossRowHead = cross,
-    Pivot = cross,
-    STYLE_MATRIX_ONE = cross,
-    CES_01TupleTableX = cross,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
@@ -1388,16 +1017,6 @@ public enum CESEnum_TimeFmt : int {
     pureDate = 1,
     pureTime = 2,
     DateTime = 3,
-    // Other spellings of these members in the web site (EsWeb).
-    None = DateOrTime,
-    OnlyDate = pureDate,
-    onlyDate = pureDate,
-    Tf_Date = pureDate,
-    OnlyTime = pureTime,
-    onlyTime = pureTime,
-    Tf_Time = pureTime,
-    FullTime = DateTime,
-    FullTimeWithSeconds = DateTime,
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_TimeUnit : int {
@@ -1453,10 +1072,6 @@ public enum CESEnum_TmpWordNamingRule : int {
     none = -1,
     create = 0,
     reCreate = 1,
-    // Other spellings of these members in the web site (EsWeb).
-    TestName = none,
-    Create = create,
-    ReCreate = reCreate,
 }
 public enum CESEnum_TreeOrderBy : int {
     none = 0,
@@ -1467,11 +1082,4 @@ public enum CESEnum_TreeStyle : int {
     multiflds = 0,
     keylens = 1,
     selfprop = 2,
-    // Other spellings of these members in the web site (EsWeb).
-    cestsByGrade = multiflds,
-    Grade = multiflds,
-    cestsByCodeLen = keylens,
-    ChoseLeafOnly = keylens,
-    cestsByPKeyFKey = selfprop,
-    List = selfprop,
 }

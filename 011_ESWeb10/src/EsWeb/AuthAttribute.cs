@@ -168,7 +168,7 @@ namespace EsWeb
                 // 取出文件夹和查询型流程ESQryId
                 foreach (var t in cbos)
                 {
-                    if (t.ObjType==CESEnum_objType.ESCotObjType_Qry)
+                    if (t.ObjType==CESEnum_objType.objQry)
                     {
                         var q = quries.FirstOrDefault(it => it.ObjId == t.ObjId);
                         if (q!=null)

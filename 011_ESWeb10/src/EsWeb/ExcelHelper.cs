@@ -105,7 +105,7 @@ namespace EsWeb
                 fileStream = new FileStream(path, FileMode.Open, FileAccess.Read);
                 // On a failed parse the format is swapped for the retry; fmt itself is not used by
                 // the stream overload.
-                fmt = fmt == CESEnum_fileFormat.xlsx ? CESEnum_fileFormat.xls : CESEnum_fileFormat.fmt_XLSX;
+                fmt = fmt == CESEnum_fileFormat.xlsx ? CESEnum_fileFormat.xls : CESEnum_fileFormat.xlsx;
                 ds = ReadExcel(fileStream, false, fmt);
                 // Both attempts failed, so an empty DataSet is returned rather than null.
                 if (ds == null)

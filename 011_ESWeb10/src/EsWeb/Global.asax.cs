@@ -218,7 +218,7 @@ namespace EsWeb
 
             m_iServerValid = CESEnum_ServerValid.succ;
 
-            if (oSyncMsg.Op == CESEnum_Syncop.enum_getaddr)
+            if (oSyncMsg.Op == CESEnum_Syncop.esopRegist)
             {
                 ESDistServer oEsAdderess = new ESDistServer();
 

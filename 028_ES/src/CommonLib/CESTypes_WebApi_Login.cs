@@ -10,20 +10,14 @@ namespace CommonLib
     {
         noUse = 0,
         custom = 1,// 自定义提示
-        system = 2, // 系统自动提示
-        // Other spellings of these members in the web site (EsWeb).
-        Praise = custom,
+        system = 2 // 系统自动提示
     }
 
     public enum CESEnum_WaterMarkingUseType
     {
         noUse = 0,
         custom = 1,// 用户自定义设置
-        system = 2, //系统提示
-        // Other spellings of these members in the web site (EsWeb).
-        NONE = noUse,
-        None = noUse,
-        wmutTemplate = system,
+        system = 2//系统提示
     }
 
     // 这个类型记录水印使用的场合
@@ -32,9 +26,6 @@ namespace CommonLib
         customPrint = 0, // 自定义打印
         App = 1,// 主要用于另外的App应用
         Export = 2,// 导出相关的
-        // Other spellings of these members in the web site (EsWeb).
-        RoleTab = App,
-        wmuBrowsePreProcess = App,
     }
 
     /// <summary>

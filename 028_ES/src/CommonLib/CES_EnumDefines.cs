@@ -17,12 +17,7 @@ namespace CommonLib
         xlsx = 0,
         xls = 1,
         xlsm = 2,
-        xlsb = 3,
-        // Other spellings of these members in the web site (EsWeb).
-        CESEnum_FILE_XLSX = xlsx,
-        excel = xlsx,
-        fmt_XLSX = xlsx,
-        CESEnum_FILE_XLS = xls,
+        xlsb = 3
     }
 
     // 导出文件格式
@@ -61,20 +56,7 @@ namespace CommonLib
         edit,    // 编辑
         create,   // 新建
         editOrCreate,
-        showOrCreate,
-        // Other spellings of these members in the web site (EsWeb).
-        LinkOpenTypeRead = Show,
-        LatestRc_oldShow_noWrite = Show,
-        LinkOpenTypeModify = edit,
-        ltf_BothEdit = edit,
-        ltf_Fill = edit,
-        LinkOpenTypeCreate = create,
-        newRc_noWrite = create,
-        LinkOpenTypeDynamic = editOrCreate,
-        LinkOpenTypeSelMerge = editOrCreate,
-        NewRc_ifEmpty_latest_no_write = editOrCreate,
-        LatestRc_place_baseCondRc = showOrCreate,
-        NewRc_ifEmpty_place_window = showOrCreate,
+        showOrCreate
     }
 
     public enum ESClassType:int
@@ -195,9 +177,7 @@ namespace CommonLib
         mailWait = 0,
         mailSucc = 1,
         mailFail = 2,
-        mailAll = 3,
-        // Other spellings of these members in the web site (EsWeb).
-        MS_WaitSent = mailWait,
+        mailAll = 3
     }
 
     public enum CESEnum_mailType

@@ -65,10 +65,7 @@ namespace CommonLib
     {
         opUnknown=0,
         opOperator,
-        opDisplay,
-        // Other spellings of these members in the web site (EsWeb).
-        emLocal = opUnknown,
-        ebAccOpReport = opDisplay,
+        opDisplay
     };
 #if DUPLICATE_COPY // CLDBCommon's copy (from 030) is built
     public enum CESEnum_objType  // 对象类型
@@ -93,13 +90,7 @@ namespace CommonLib
         DomainUser = 1,
         autoReg = 2
         ,
-        ldapUser = 3,
-        // Other spellings of these members in the web site (EsWeb).
-        IS_USER = General,
-        DealUser = General,
-        ESPlus = General,
-        ESReport = General,
-        PubUser = autoReg,
+        ldapUser = 3
     }
 
     public struct CESType_SysVar
@@ -143,12 +134,7 @@ namespace CommonLib
     {
         normal = 0,
         locked = 1,
-        stopped = 2,
-        // Other spellings of these members in the web site (EsWeb).
-        Normal = normal,
-        None = normal,
-        DisableLogin = locked,
-        AccountInvalid = stopped,
+        stopped = 2
     }
 
     public enum CESEnum_UserRegState
@@ -173,11 +159,7 @@ namespace CommonLib
         job = 0,
         Actor = 1,
         byField = 2,
-        User = 3,
-        // Other spellings of these members in the web site (EsWeb).
-        Other = job,
-        Author = Actor,
-        Computer = byField,
+        User = 3
     }
 
     /// <summary>
@@ -191,8 +173,6 @@ namespace CommonLib
         InAuthScopes = 0,
         /// <summary>No authorization type: a task whose auth was never set (none is stored).</summary>
         None = -1,
-        // Other spellings of these members in the web site (EsWeb).
-        AllPersion = None,
     }
 
     //消息提示方式
@@ -205,11 +185,7 @@ namespace CommonLib
         done,
         sms,
         news,
-        wxAndding,
-        // Other spellings of these members in the web site (EsWeb).
-        cnsNTaskDoByMessage = Todo,
-        cnsNTaskCanDelVerbyTask = done,
-        cnsNTaskNoticeByEmail = sms,
+        wxAndding
     }
 
     public enum CESEnum_wiType
@@ -261,8 +237,6 @@ namespace CommonLib
         noRemind = 0,
         once,
         repeatedly,
-        // Other spellings of these members in the web site (EsWeb).
-        Null = noRemind,
     }
 
     //时间单位-->数据库中的数据
@@ -280,9 +254,7 @@ namespace CommonLib
     {
         sender = 0,
         initiator,
-        AllActor,
-        // Other spellings of these members in the web site (EsWeb).
-        Null = sender,
+        AllActor
     }
 
     //操作者用户关系0-自己；1-上级；2-直属下级；3-全部下级
@@ -301,13 +273,7 @@ namespace CommonLib
         Interval,
         timePoint,
         IvAndTp,
-        fldtime,
-        // Other spellings of these members in the web site (EsWeb).
-        Null = noDeadline,
-        TimeInterval = Interval,
-        Time = timePoint,
-        TimeRange = IvAndTp,
-        TimeField = fldtime,
+        fldtime
     }
 
     /// <summary>
@@ -322,9 +288,7 @@ namespace CommonLib
         transTask,      // 转移任务
         JointTask,      // 会签任务
         InTask,         // 内嵌任务
-        TermTask = 6, // 6 流转到终止节点的任务
-        // Other spellings of these members in the web site (EsWeb).
-        End = TermTask,
+        TermTask = 6      // 6 流转到终止节点的任务
     }
 
     // 业务记录状态
@@ -335,13 +299,7 @@ namespace CommonLib
         wiState_Open,
         wiState_Com,
         wiState_No,
-        wiState_Any, // to-do (open) items of a user's work-item tree
-        // Other spellings of these members in the web site (EsWeb).
-        Todo = wiState_Open,
-        Doing = wiState_Open,
-        Done = wiState_Com,
-        Ignore = wiState_No,
-        Todo_Done = wiState_Any,
+        wiState_Any                 // to-do (open) items of a user's work-item tree
     }
 
     // 业务记录状态1
@@ -358,11 +316,7 @@ namespace CommonLib
         unknown = -1,
         Exclusive,                  // 先回原则上胜出
         MultiFill,                  // 多记录填写，需汇总到主表
-        parallel,
-        // Other spellings of these members in the web site (EsWeb).
-        UNKNOWN = unknown,
-        Collect = MultiFill,
-        QSHJ = parallel,
+        parallel
     }
 
     public enum CESEnum_DBCheckType
@@ -390,9 +344,7 @@ namespace CommonLib
     {
         Simple,   // 简单视图
         Union,     // 联合视图
-        DirectSql,
-        // Other spellings of these members in the web site (EsWeb).
-        ESDT_CUSTOM = DirectSql,
+        DirectSql
     }
 
     // 2维条码链接类型
@@ -429,8 +381,6 @@ namespace CommonLib
         viewName = 2,
         tableAlias,
         fldPrefixNone = none,
-        // Other spellings of these members in the web site (EsWeb).
-        XFrom = none,
     }
 
     // 自动修复数据删除类型
@@ -458,9 +408,7 @@ namespace CommonLib
     {
         fill = 0, // 填报时流水号有更新
         Save = 1, // 保存时流水号更新
-        FldChg = 2, // 流水号涉及字段值变化后流水号更新
-        // Other spellings of these members in the web site (EsWeb).
-        Ok = Save,
+        FldChg = 2 // 流水号涉及字段值变化后流水号更新
     }
 
     /// <summary>
@@ -479,16 +427,7 @@ namespace CommonLib
     {
         kUseTypeUnknow = 0,
         kUseTypeIsEncode = 1,
-        kUseTypeIsDecode = 2,
-        // Other spellings of these members in the web site (EsWeb).
-        None = kUseTypeUnknow,
-        Text = kUseTypeUnknow,
-        SetIt = kUseTypeIsEncode,
-        QrCode = kUseTypeIsEncode,
-        usetSYM = kUseTypeIsEncode,
-        GetIt = kUseTypeIsDecode,
-        Scan = kUseTypeIsDecode,
-        usetJM = kUseTypeIsDecode,
+        kUseTypeIsDecode = 2
     }
 
     /// <summary>
@@ -511,12 +450,6 @@ namespace CommonLib
         CesWithin2months = 11,
         CesWithin6months = 12,
         NotDateValue = -1,
-        // Other spellings of these members in the web site (EsWeb).
-        Min = CesUserDefined,
-        EFDToday = CesToday,
-        EFDYesterday = CesYesterday,
-        EFDCurWeek = CesWeek,
-        EFDCurMonth = CesMonth,
     }
 
 }

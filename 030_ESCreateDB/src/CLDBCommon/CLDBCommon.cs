@@ -25,11 +25,6 @@ namespace CLDBCommon
         Service = 5,
 
         MiviBex = 6,
-        // Other spellings of these members in the web site (EsWeb).
-        WebClient = Web,
-        anAccount = ExcelClient,
-        DOTNETMCP = Service,
-        Print = WebUpload,
     }
 
     public enum CESEnum_CompOp
@@ -50,8 +45,6 @@ namespace CLDBCommon
         opRepeat = 11,
         opCount = 12,
         opIn = 13,
-        // Other spellings of these members in the web site (EsWeb).
-        Between = opBetween,
     }
 
     //消息类型
@@ -72,19 +65,7 @@ namespace CLDBCommon
         esopRuleMessageApply = 11, //工作流内控消息 
         esopImMsg = 12, //内部即时消息转发
         esopFw = 13, //防误触创建主文档消息通知申请者
-        // Other spellings of these members in the web site (EsWeb).
-        AutoFillPlanStatus = esopNone,
-        ReloadTasks = esopNone,
-        CLEARCACHE = esopNone,
-        Global_Config_Changed = esopNone,
-        Global_Prog_Changed = esopNone,
-        _00023DELETE_ESSYNCLDAP = esopNone,
-        IMop_Login = esopLogin,
-        iLogout = esopLogout,
-        IEM_userLogoff = esopLogout,
-        sopSessionStop = esopSesTerminate,
-        IM_ESMsg = esopImMsg,
-        sopWiNtf = esopImMsg,
+
     }
 
     //枚举即时访问结果消息类型
@@ -139,12 +120,7 @@ namespace CLDBCommon
         smartRmd = 22, //AI智能推荐
 
         taskExecErr = 23, //定时任务计划执行异常
-        // Other spellings of these members in the web site (EsWeb).
-        ESUM_Normal = none,
-        ESUM_Stat = none,
-        ESUM_BJPigai = none,
-        ESUM_EditTask = none,
-        ESUM_TBJScore = none,
+
     }
 
     //登陆校验的错误反馈消息
@@ -182,30 +158,6 @@ namespace CLDBCommon
         kloginNeedEmailVerCode, //需要邮箱验证码
         kloginEmailVerCodeErr,//邮箱验证码错误 
         kloginEmailVerCodeExpireTime,//邮箱验证码已过期
-        // Other spellings of these members in the web site (EsWeb).
-        None = kLoginNoError,
-        none = kLoginNoError,
-        elNoError = kLoginNoError,
-        eLOEr_ANY = kLoginError,
-        DbAdminErr = kLoginError,
-        DbClosed = kLoginError,
-        DbNotExisted = kLoginError,
-        loginUnderMultiPlatform = kLoginError,
-        UserNWxBind = kLoginError,
-        UserWOtherEmpIdNotBind = kLoginError,
-        UserNWithdraw = kLoginUserLocked,
-        InvalidLoginname = kLoginUsernameBlank,
-        P2ChangePwd = kLoginPwdExpired,
-        P2ResetPwd = kLoginPwdExpired,
-        UserNExist = kLoginUserNotExists,
-        LoginIPAccessDenied = kLoginIpNotValid,
-        LoginAddrAccessDenied = kLoginIpNotValid,
-        SysOutDate = kLoginAcctCanNotUse,
-        UnitOutDate = kLoginAcctCanNotUse,
-        UserOutDate = kLoginAcctCanNotUse,
-        MobileLoginDeny = kLoginAcctCanNotUse,
-        DingWebLoginDeny = kLoginAcctCanNotUse,
-        WxWebLoginDeny = kLoginAcctCanNotUse,
     }
 
     //登陆方式
@@ -235,55 +187,7 @@ namespace CLDBCommon
         logWpsJsCln = 10, //wps的JS客户端登录
 
         logFs = 11,
-        // Other spellings of these members in the web site (EsWeb).
-        lpDefault = logUnknow,
-        Local = logUnknow,
-        Batch = logUnknow,
-        SyncLogin = logUnknow,
-        cLoginName = logUnknow,
-        cChangePwd = logUnknow,
-        cRebindAD = logUnknow,
-        cotCalServer = logUnknow,
-        cotQrySrv = logUnknow,
-        en_logintype_syslog = logUnknow,
-        en_logintype_chk = logUnknow,
-        en_logintype_cir = logUnknow,
-        en_logintype_digabs = logUnknow,
-        ESApp = logPC,
-        cotWkb = logPC,
-        cotPrint = logPC,
-        BillPrintNew = logPC,
-        BillPrintTuning = logPC,
-        eQSBOffice = logPC,
-        eQSBOfflineCase = logPC,
-        cotFlow = logPC,
-        en_logintype_workflow = logPC,
-        en_logintype_collab = logPC,
-        sltDataAndWi = logPC,
-        sltDataStdWi = logPC,
-        ESBrowser = logESWeb,
-        ESESWeb = logESWeb,
-        WebLogin = logESWeb,
-        Page = logESWeb,
-        OuterLink = logESWeb,
-        Outside = logESWeb,
-        NewCaseLink = logESWeb,
-        Partner = logESWeb,
-        en_logintype_jLink = logESWeb,
-        sltWebWi = logESWeb,
-        cotPad = logIESWeb,
-        eQSBMobile = logIESWeb,
-        LOGIN_TYPE_APP = logIESWeb,
-        ioaapp = logIESWeb,
-        cotPendingApp = logIESWeb,
-        WX = logWx,
-        ESEAppWeixin = logWx,
-        ESEAppIOS = logIOS,
-        ESEAppAndroid = logAndroid,
-        _WxMpUser = logWxMp,
-        cotWPS = logWpsJsCln,
-        ESEAppFeishu = logFs,
-        ltFeishu = logFs,
+
     }
 
     public enum CESEnum_SpecialBaseType : int
@@ -309,56 +213,6 @@ namespace CLDBCommon
         ocr = 66, //OCR
         file = 70,
         files = 71,
-        // Other spellings of these members in the web site (EsWeb).
-        None = num,
-        _Null = num,
-        MemoByXNet = str,
-        AthMemo = str,
-        AthLabel = str,
-        AthPhoneticChinese = str,
-        IdCard = str,
-        EsDb_RichText_Multi = str,
-        writer = str,
-        recorder = str,
-        catalog = str,
-        AddressOfChina = addr,
-        place = addr,
-        AthLocation = location,
-        Gps = location,
-        SpatialPoint = location,
-        _GLocation = location,
-        _Link = url,
-        gsImgAsLink = url,
-        statusRef = url,
-        timestampoflocalday = dateortime,
-        AthImage = pic,
-        GifImageFile = pic,
-        Picture = pic,
-        PopupImage = pic,
-        _Img = pic,
-        AthShape = pic,
-        AthTable = pic,
-        _Flowchart = pic,
-        _GeneralFlowchart = pic,
-        AThBarcode = qrcode,
-        AThBarcodeGetter = qrcode,
-        Barcode = qrcode,
-        Barcodes2d = qrcode,
-        _2DCode = qrcode,
-        _Barcode = qrcode,
-        barcode = qrcode,
-        qrCode = qrcode,
-        AthSignature = signature,
-        Signature = signature,
-        _SignPic = signature,
-        BigCLOBFiles = files,
-        bigAtt = files,
-        // Other spellings of these members in the web site (EsWeb).
-        AthAttachment = file,
-        AthFld = file,
-        EnAttchFile = file,
-        attachment = file,
-        BigCLOBFile = file,
     }
 
     //基表内部变量操作，表明该变量应该根据什么进行解释
@@ -402,70 +256,6 @@ namespace CLDBCommon
         stdSignature = 10, //手写签名
         stdOCR = 11, //OCR
         stdFormControl = 12, //自定义表单
-        // Other spellings of these members in the web site (EsWeb).
-        NotUse = unknown,
-        X = unknown,
-        cesstdOther = unknown,
-        sttNone = unknown,
-        Custom = unknown,
-        Static = unknown,
-        RcId = unknown,
-        ESSysvar = stdSysvar,
-        StdSysVar = stdSysvar,
-        SysVariable = stdSysvar,
-        AUTOINC = stdAutoId,
-        AutoNo = stdAutoId,
-        StdAutoId = stdAutoId,
-        cesstdAutoID = stdAutoId,
-        emAutoId = stdAutoId,
-        DROPDOWN = stdDropdown,
-        Dropdown = stdDropdown,
-        ESDropdown = stdDropdown,
-        StdDropDown = stdDropdown,
-        cesstdDropdownList = stdDropdown,
-        emDropdown = stdDropdown,
-        EnumList = stdDropdown,
-        StdEnum = stdDropdown,
-        TREE_SEL = stdTree,
-        Tree = stdTree,
-        StdTree = stdTree,
-        cesstdTree = stdTree,
-        LIST_SEL = stdList,
-        List = stdList,
-        StdList = stdList,
-        cesstdList = stdList,
-        list = stdList,
-        cesstdDataTable = stdList,
-        cesstdView = stdList,
-        LinkList = stdList,
-        StdDynamic = stdDynamic,
-        sttAutoComp = stdDynamic,
-        LinkInput = stdDynamic,
-        cesstdChart = stdQry,
-        cesstdPrint = stdQry,
-        cesstdUDT = stdQry,
-        BARCODE_2D = std2dBarcode,
-        Std2dBarcode = std2dBarcode,
-        cesstdBarcode = std2dBarcode,
-        sttESStd2dBarCode = std2dBarcode,
-        sttBm = std2dBarcode,
-        StdInfoCollection = stdInfoCollection,
-        sttCollDatas = stdInfoCollection,
-        sttConfirmer = stdSignature,
-        AthStr = stdSignature,
-        StdOCR = stdOCR,
-        sttPic = stdOCR,
-        sttJgdm = stdOCR,
-        sttLd = stdOCR,
-        FormControl = stdFormControl,
-        StdFormControl = stdFormControl,
-        cesstdFormControl = stdFormControl,
-        ESFORM_NAME = stdFormControl,
-        sttEnhanceControl = stdFormControl,
-        EnStdObj = stdFormControl,
-        StdExtAcct = stdFormControl,
-        StdSecLevel = stdFormControl,
-        dateTime = stdFormControl,
     }
 
     //时间单位
@@ -485,22 +275,6 @@ namespace CLDBCommon
         /// </summary>
         tuQuarter = 8, //季度
         tuCustom = 9, //自定义
-        // Other spellings of these members in the web site (EsWeb).
-        None = tuNone,
-        untype = tuNone,
-        无 = tuNone,
-        Min = tuMinute,
-        Hour = tuHour,
-        Day = tuDay,
-        cesTimeDay = tuDay,
-        天 = tuDay,
-        Week = tuWeek,
-        Weeks = tuWeek,
-        Month = tuMonth,
-        Months = tuMonth,
-        cesTimeMonth = tuMonth,
-        月 = tuMonth,
-        Year = tuYear,
     }
 
     public enum CESEnum_UserContentType
@@ -523,35 +297,6 @@ namespace CLDBCommon
         objWord = 6,
         objDashBoard = 8,
         objMbMenu = 9,
-        // Other spellings of these members in the web site (EsWeb).
-        Org = objUnknown,
-        Temp = objUnknown,
-        报告 = objUnknown,
-        ebAccObjText = objUnknown,
-        ebAccObjRichText = objUnknown,
-        ebAccObjWord = objUnknown,
-        emGuideView = objUnknown,
-        ET_Rt = objRt,
-        ET_Form = objRt,
-        rtTable = objRt,
-        cESDb = objRt,
-        cESBillPrintModel = objRt,
-        cESToolPrintModel = objRt,
-        ET_Snapshot = objRt,
-        Qry = objQry,
-        ET_Qry = objQry,
-        QUERY_TYPE_QUERY = objQry,
-        cESReport = objQry,
-        ET_Proc = objQry,
-        ET_Fn = objQry,
-        查看 = objQry,
-        cESBanner = objBanner,
-        cESPage = objBanner,
-        URL = objBanner,
-        OutLink = objBanner,
-        Map = objMap,
-        cESMapModel = objMap,
-        BI = objDashBoard,
     }
 
     public enum CESEnum_CustomErrStart

@@ -41,9 +41,9 @@ namespace ESWeb10.ESWeb10
             int pos = 0;
             // pos is the offset inside the table: for a vertical table, row 12 with Rng.r1 10
             // gives 2. Other styles stay at 0.
-            if (page.Style == CESEnum_TabStyle.CES_2dTableV)
+            if (page.Style == CESEnum_TabStyle.byCol)
                 pos = r - page.Rng.r1;
-            else if (page.Style == CESEnum_TabStyle.CES_2dTableH)
+            else if (page.Style == CESEnum_TabStyle.byRow)
                 pos = c - page.Rng.c1;
             cellInfo.Add("pos", pos);
 
@@ -123,22 +123,22 @@ namespace ESWeb10.ESWeb10
                 return page;
 
             var suffix = "";
-            var style = CESEnum_TabStyle.CES_Undefine;
+            var style = CESEnum_TabStyle.unknown;
             var tab = m_oMbTables20.FindByKey(rttId);
             if (tab != null)
             {
-                if (tab.Style == (int)CESEnum_TabStyle.CES_01TupleTableX)
+                if (tab.Style == (int)CESEnum_TabStyle.cross)
                 {
                     XlTable pvt = m_oXlTables.Tables.Find(t => t.Flds.Exists(f => f.fldId == fId));
                     if (pvt != null)
                         style = pvt.Style;
                     switch (style)
                     {
-                        case CESEnum_TabStyle.CES_2dTableV:
+                        case CESEnum_TabStyle.byCol:
                             suffix = "_1"; break;
-                        case CESEnum_TabStyle.CES_2dTableH:
+                        case CESEnum_TabStyle.byRow:
                             suffix = "_2"; break;
-                        case CESEnum_TabStyle.CES_01TupleTableX:
+                        case CESEnum_TabStyle.cross:
                             suffix = "_0"; break;
                     }
                     page = m_oXlTables.GetByName(XlTable.MakeLocalName(rttId) + suffix);

@@ -214,7 +214,7 @@ namespace EsWeb.Controllers
         {
             var sysvarRepo = new ESFillStdRepo();
             sysvarRepo.Connect(st);
-            var sysvars = sysvarRepo.GetAll(new CESType_FilterDropdown { stdType = CESEnum_StdType.ESSysvar });
+            var sysvars = sysvarRepo.GetAll(new CESType_FilterDropdown { stdType = CESEnum_StdType.stdSysvar });
             if (sysvars == null)
             {
                 EchoError(sysvarRepo);
@@ -233,7 +233,7 @@ namespace EsWeb.Controllers
         #region services
         public ApiResult ExecStd(CESEnum_StdType type, int stdId)
         {
-            if (type == CESEnum_StdType.ESDropdown)
+            if (type == CESEnum_StdType.stdDropdown)
             {
                 var repo = new ESStdDropdownRepo();
                 repo.Connect(st);
@@ -816,7 +816,7 @@ namespace EsWeb.Controllers
             {
                 ret.Add(new MenuItem { Name = banners.Item("B_1").BannerName, Type = "home", Id = "1" });
             }
-            if (thisConn.m_oUserOption.ShowTodo || thisConn.m_oUserOption.ShowDoing || thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.ShowClose)
+            if (thisConn.m_oUserOption.ShowTodo || thisConn.m_oUserOption.ShowDoing || thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.timescope)
             {
                 ret.Add(new MenuItem { Type = "todo" });
             }
@@ -932,7 +932,7 @@ namespace EsWeb.Controllers
                             // A flat dynamic banner adds each of its menus as a top-level item and
                             // no item of its own. A nested one takes the children of the root
                             // keyed "".
-                            var flat = item.Layout == CESEnum_DynamicLayout.DynamicMenu;
+                            var flat = item.Layout == CESEnum_DynamicLayout.Compant;
                             var ds = GetDynamicMenus(item.BannerId, item.StdId, flat);
                             if (flat)
                             {
@@ -1029,7 +1029,7 @@ namespace EsWeb.Controllers
             var connRepo = new ESUserConnRepo() ;
             //开始填连接条件
             CESTypeConnApplyInfo applyinfo=new CESTypeConnApplyInfo();
-            applyinfo.AppNo = CESEnum_AppNo.DOTNETMCP;
+            applyinfo.AppNo = CESEnum_AppNo.Service;
             applyinfo.changePwd = false;
             applyinfo.db = db;
             // The stored password error count is sent so the server can apply its lockout or
@@ -1039,12 +1039,12 @@ namespace EsWeb.Controllers
             applyinfo.ipAddr = Util.GetIp(Request, ref applyinfo.hostname);
             applyinfo.loginAddtional = "";
             applyinfo.loginName = uid;
-            applyinfo.loginType = CESEnum_LoginType.WebLogin;
+            applyinfo.loginType = CESEnum_LoginType.logESWeb;
             // clnType: 0 direct web, 1 sync client, 2 domestic client, 3 dispatcher/MCP. Only 1
             // switches the login type.
             if (clnType == 1)      //sync发来标识
             {
-                applyinfo.loginType = CESEnum_LoginType.SyncLogin;
+                applyinfo.loginType = CESEnum_LoginType.logUnknow;
             }
             applyinfo.mustUpgrade = false;
             applyinfo.newPwd = "";
@@ -1066,18 +1066,18 @@ namespace EsWeb.Controllers
                 var err = retinfo.loginErrResult;
                 // These early returns come before errTimes is updated, so IP, account-date and
                 // database failures do not count as password errors.
-                if (err == CESEnum_LoginErrResult.LoginIPAccessDenied || err == CESEnum_LoginErrResult.LoginAddrAccessDenied)
+                if (err == CESEnum_LoginErrResult.kLoginIpNotValid || err == CESEnum_LoginErrResult.kLoginIpNotValid)
                 {
                     //IP被换失败了，禁止登录
-                    m_err.SetError((int)err, ((int)err).ToString(), "", CESEnum_ErrType.Paramerter);
+                    m_err.SetError((int)err, ((int)err).ToString(), "", CESEnum_ErrType.ProgramErr);
                     return Api(-1, "", new { retInfo = (int)err }, 200);
                 }
-                if (err == CESEnum_LoginErrResult.UserOutDate || err == CESEnum_LoginErrResult.UnitOutDate || err == CESEnum_LoginErrResult.SysOutDate)
+                if (err == CESEnum_LoginErrResult.kLoginAcctCanNotUse || err == CESEnum_LoginErrResult.kLoginAcctCanNotUse || err == CESEnum_LoginErrResult.kLoginAcctCanNotUse)
                 {
                     //user状态错误：还没启用、失效、帐号截止
                     return Api(-4, ((int)err).ToString());
                 }
-                if (err == CESEnum_LoginErrResult.DbNotExisted || err == CESEnum_LoginErrResult.DbAdminErr || err == CESEnum_LoginErrResult.DbClosed)
+                if (err == CESEnum_LoginErrResult.kLoginError || err == CESEnum_LoginErrResult.kLoginError || err == CESEnum_LoginErrResult.kLoginError)
                 {
                     // Db被非法改动、DbAdminErr 不可能、Db不能被连接（停用）
                     return Api(-40, ((int)err).ToString());                    
@@ -1096,7 +1096,7 @@ namespace EsWeb.Controllers
 
                 // For an unknown login name a bare wrapper connect is tried so that its error
                 // text, if any, is returned instead of the generic message.
-                if (retinfo.loginErrResult == CESEnum_LoginErrResult.InvalidLoginname)
+                if (retinfo.loginErrResult == CESEnum_LoginErrResult.kLoginUsernameBlank)
                 {
                     var f = new cESDBWrapperRegClass();
                     if (!f.SetupConnect(state.server, state.port, state.getProxyInfo(), state.db, state.token,
@@ -1131,7 +1131,7 @@ namespace EsWeb.Controllers
             }
 
             //补充登录成功状态
-            thisConn.m_stateForEsCore3.loginInfo.appNo = (int)CESEnum_AppNo.DOTNETMCP;
+            thisConn.m_stateForEsCore3.loginInfo.appNo = (int)CESEnum_AppNo.Service;
             thisConn.m_stateForEsCore3.loginInfo.isAdmin = user.IsAdministrator;
             thisConn.m_stateForEsCore3.loginInfo.isDeptAdmin = user.IsDeptAdmin;
             thisConn.m_stateForEsCore3.loginInfo.isProcessAdmin = user.IsProcAdmin;
@@ -1399,8 +1399,8 @@ namespace EsWeb.Controllers
                     // _ESWebLogin records only the IP and address denials in m_err. Here they are
                     // reported to the token client as error 106 with the encryption-mismatch text
                     // instead of a generic 999.
-                    if ((int)m_err.ErrNumber == (int)CESEnum_LoginErrResult.LoginIPAccessDenied ||
-                        (int)m_err.ErrNumber == (int)CESEnum_LoginErrResult.LoginAddrAccessDenied)
+                    if ((int)m_err.ErrNumber == (int)CESEnum_LoginErrResult.kLoginIpNotValid ||
+                        (int)m_err.ErrNumber == (int)CESEnum_LoginErrResult.kLoginIpNotValid)
                     {
                         m_err.SetErrorWithHint(106, "（密码加密方式不匹配）", sHint);
                         return false;

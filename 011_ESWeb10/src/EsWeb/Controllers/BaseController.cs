@@ -105,7 +105,7 @@ namespace EsWeb.Controllers
                 {
                     ESUserRepo userRepo = new ESUserRepo();
                     userRepo.Connect(st);
-                    var appUser = userRepo.GetOne("WxUser", CESEnum_KeyName.USER_LogName, null, false, false, false, false, "");
+                    var appUser = userRepo.GetOne("WxUser", CESEnum_KeyName.esbylogin, null, false, false, false, false, "");
                     if (appUser != null)
                     {
                         funcInfo.LinkUserId = appUser.Id;
@@ -268,7 +268,7 @@ namespace EsWeb.Controllers
         }
         public bool IsWps
         {
-            get { return st.loginInfo.loginType == CESEnum_LoginType.LOGIN_TYPE_APP; }
+            get { return st.loginInfo.loginType == CESEnum_LoginType.logIESWeb; }
         }
         internal bool IsSesTerminated
         {

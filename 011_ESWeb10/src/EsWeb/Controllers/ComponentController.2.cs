@@ -96,7 +96,7 @@ namespace EsWeb.Controllers
 
         public ApiResult GetStdDropdown(int id = 0)
         {
-            var classes = GetClassTree(CESEnum_StdType.Dropdown).Children;
+            var classes = GetClassTree(CESEnum_StdType.stdDropdown).Children;
 
             var repo = new ESStdDropdownRepo();
             repo.Connect(st);
@@ -189,7 +189,7 @@ namespace EsWeb.Controllers
 
         public ApiResult GetStdFormControl(int id = 0)
         {
-            var classes = GetClassTree(CESEnum_StdType.FormControl).Children;
+            var classes = GetClassTree(CESEnum_StdType.stdFormControl).Children;
 
             var repo = new ESStdFormControlRepo();
             repo.Connect(st);
@@ -328,7 +328,7 @@ namespace EsWeb.Controllers
                 };
                 if (lst.HasGrp)
                     f.IsGrp = fld.IsGrp;
-                else if (lst.GrpType == CESEnum_ListGrpType.NonGrpWithTreeFld && fld.TreeId != 0)
+                else if (lst.GrpType == CESEnum_ListGrpType.GrpNone && fld.TreeId != 0)
                 {
                     f.TreeId = fld.TreeId;
                     f.TreeFldId = fld.TreeFldId;
@@ -405,7 +405,7 @@ namespace EsWeb.Controllers
 
         public ApiResult GetStdList(int id = 0)
         {
-            var classes = GetClassTree(CESEnum_StdType.List).Children;
+            var classes = GetClassTree(CESEnum_StdType.stdList).Children;
 
             var repo = new ESStdListRepo();
             repo.Connect(st);
@@ -426,16 +426,16 @@ namespace EsWeb.Controllers
                     style = t.Style,
                     flds = new List<object>()
                 };
-                if (t.Style == CESEnum_TreeStyle.List)
+                if (t.Style == CESEnum_TreeStyle.selfprop)
                 {
                     t1.flds.Add(new { grp = 0, key = 0, fldId = t.DispFldId, fldName = t.DispFldName });
                     t1.flds.Add(new { grp = 1, key = 1, fldId = t.CodeFldId, fldName = t.CodeFldName });
                 }
-                else if (t.Style == CESEnum_TreeStyle.Grade)
+                else if (t.Style == CESEnum_TreeStyle.multiflds)
                 {
                     int fldId = 0;
                     string fldName = "";
-                    CESEnum_OrdType ordType = CESEnum_OrdType.Asc;
+                    CESEnum_OrdType ordType = CESEnum_OrdType.eOrderByAsc;
                     if (t.GradeFldsCount() > 0)
                         t.GradeFld(t.GradeFldsCount()-1, ref fldId, ref fldName, ref ordType);
                     t1.flds.Add(new { grp = 1, key = 2, fldId = fldId, fldName = fldName });
@@ -515,7 +515,7 @@ namespace EsWeb.Controllers
 
         public ApiResult GetStdTree(int id = 0)
         {
-            var classes = GetClassTree(CESEnum_StdType.Tree).Children;
+            var classes = GetClassTree(CESEnum_StdType.stdTree).Children;
 
             var repo = new ESStdTreeRepo();
             repo.Connect(st);
@@ -531,11 +531,11 @@ namespace EsWeb.Controllers
                     itms.Add(itm);
 
             var p_gfs = new List<StdTreeGradeFldParam>();
-            if (dp.Style == CESEnum_TreeStyle.Grade)
+            if (dp.Style == CESEnum_TreeStyle.multiflds)
             {
                 int fldId = 0;
                 string fldName = "";
-                CESEnum_OrdType ordType = CESEnum_OrdType.Asc;
+                CESEnum_OrdType ordType = CESEnum_OrdType.eOrderByAsc;
                 for (int i = 0; i < dp.GradeFldsCount(); i++)
                 {
                     if (dp.GradeFld(i, ref fldId, ref fldName, ref ordType))

@@ -49,7 +49,7 @@ namespace EsWeb.Controllers
             std.ValSet.Clear();
             std.ClearGradeFlds();
             std.Ds.DsType = (CESEnum_DsType)ds.DsType;
-            if (std.Ds.DsType == CESEnum_DsType.cesdtValSet)
+            if (std.Ds.DsType == CESEnum_DsType.Apphisdb)
             {
                 Stack<StdTreeItemParam> stack = new Stack<StdTreeItemParam>();
                 //从根item开始循环压栈
@@ -90,7 +90,7 @@ namespace EsWeb.Controllers
                 std.Ds.UseIsNull = ds.UseIsNull;
                 std.OtherCanDesign = otherCanUpd;
                 std.SortFlds = SortFldParam.ToXml(sortFlds);
-                if (std.Style == CESEnum_TreeStyle.cestsByGrade)
+                if (std.Style == CESEnum_TreeStyle.multiflds)
                 {
                     // gradeFlds is only read for the by-grade style and is not checked for null
                     // there, so a by-grade request needs a list, even an empty one.
@@ -99,7 +99,7 @@ namespace EsWeb.Controllers
                         std.AddGradeFld(0, item.FldId, item.FldName, item.OrdType);
                     }
                 }
-                else if (std.Style == CESEnum_TreeStyle.cestsByCodeLen)
+                else if (std.Style == CESEnum_TreeStyle.keylens)
                 {
                     std.CodeLen = codeLen;
                     std.CodeFldId = codeFldId;
@@ -109,7 +109,7 @@ namespace EsWeb.Controllers
                     std.OrdType = ordType;
                     std.OrdBy = ordBy;
                 }
-                else if (std.Style == CESEnum_TreeStyle.cestsByPKeyFKey)
+                else if (std.Style == CESEnum_TreeStyle.selfprop)
                 {
                     std.KeyFldId = keyFldId;
                     std.KeyFldName = keyFldName;
@@ -158,7 +158,7 @@ namespace EsWeb.Controllers
         {
             ESStdTree std = FillStdTree(0, ds, codeLen, codeFldId, dispFldId, ordType, ordBy, keyFldId, fKeyFldId, style, leafOnly, distinct, otherCanUpd, splitChar, gradeFlds, items, codeFldName, dispFldName, keyFldName, fKeyFldName, sortFlds);
             // Only a data-set source needs its SQL built before the local data is created.
-            if (std.Ds.DsType == CESEnum_DsType.cesdtDataSet) std.GetSql(st);
+            if (std.Ds.DsType == CESEnum_DsType.AppDb) std.GetSql(st);
             ESStdTreeRepo ss = new ESStdTreeRepo();
             ss.Connect(st, "", "");
             int bn = 0;
@@ -180,7 +180,7 @@ namespace EsWeb.Controllers
         #region 公用二维码
         public ApiResult GetStdBarCode(int id = 0)
         {
-            List<MenuItem> TypeSource = GetClassTree(CESEnum_StdType.cesstdBarcode).Children;
+            List<MenuItem> TypeSource = GetClassTree(CESEnum_StdType.std2dBarcode).Children;
 
             ESStd2dBarCodeRepo ss = new ESStd2dBarCodeRepo();
             ss.Connect(st, "", "");
@@ -377,7 +377,7 @@ namespace EsWeb.Controllers
             CESEnum_StdType std = (CESEnum_StdType)stdType;
             switch (std)
             {
-                case CESEnum_StdType.cesstdAutoID:
+                case CESEnum_StdType.stdAutoId:
                     ESStdAutoIdRepo sai = new ESStdAutoIdRepo();
                     sai.Connect(st, "", "");
                     ESStdAutoId saitable = new ESStdAutoId();
@@ -398,7 +398,7 @@ namespace EsWeb.Controllers
                     saitable.ClassId = parent;
                     if (!sai.Add(ref saitable)) EchoError(sai);
                     break;
-                case CESEnum_StdType.cesstdDropdownList:
+                case CESEnum_StdType.stdDropdown:
                     ESStdDropdownRepo drp = new ESStdDropdownRepo();
                     drp.Connect(st, "", "");
                     ESStdDropdown drpTable = new ESStdDropdown();
@@ -414,7 +414,7 @@ namespace EsWeb.Controllers
                     drpTable.ClassId = parent;
                     if (!drp.Add(ref drpTable)) EchoError(drp);
                     break;
-                case CESEnum_StdType.cesstdTree:
+                case CESEnum_StdType.stdTree:
                     ESStdTreeRepo ete = new ESStdTreeRepo();
                     ete.Connect(st, "", "");
                     ESStdTree eteTable = new ESStdTree();
@@ -430,7 +430,7 @@ namespace EsWeb.Controllers
                     eteTable.ClassId = parent;
                     if (!ete.Add(ref eteTable)) EchoError(ete);
                     break;
-                case CESEnum_StdType.cesstdList:
+                case CESEnum_StdType.stdList:
                     ESStdListRepo elt = new ESStdListRepo();
                     elt.Connect(st, "", "");
                     ESStdList eltTable = new ESStdList();
@@ -446,13 +446,13 @@ namespace EsWeb.Controllers
                     eltTable.ClassId = parent;
                     if (!elt.Add(ref eltTable)) EchoError(elt);
                     break;
-                case CESEnum_StdType.cesstdDataTable:
+                case CESEnum_StdType.stdList:
                     break;
-                case CESEnum_StdType.cesstdView:
+                case CESEnum_StdType.stdList:
                     break;
                 // Barcodes use CheckExists and SaveAs, where the other types use CheckUnique and
                 // Add.
-                case CESEnum_StdType.cesstdBarcode:
+                case CESEnum_StdType.std2dBarcode:
                     ESStd2dBarCodeRepo bcc = new ESStd2dBarCodeRepo();
                     bcc.Connect(st, "", "");
                     if (!bcc.CheckExists(Util.ClearCrLf(name), ref err))
@@ -466,13 +466,13 @@ namespace EsWeb.Controllers
                     bccTable.ClassId = parent;
                     if (!bcc.SaveAs(bccTable)) EchoError(bcc);
                     break;
-                case CESEnum_StdType.cesstdChart:
+                case CESEnum_StdType.stdQry:
                     break;
-                case CESEnum_StdType.cesstdPrint:
+                case CESEnum_StdType.stdQry:
                     break;
-                case CESEnum_StdType.cesstdUDT:
+                case CESEnum_StdType.stdQry:
                     break;
-                case CESEnum_StdType.cesstdFormControl:
+                case CESEnum_StdType.stdFormControl:
                     ESStdFormControlRepo fcr = new ESStdFormControlRepo();
                     fcr.Connect(st, "", "");
                     ESStdFormControl fcs = new ESStdFormControl();
@@ -531,7 +531,7 @@ namespace EsWeb.Controllers
             {
                 Id = std.Id,
                 Name = std.Name,
-                BaseType = (std.BaseType == CESEnum_BaseType.cesFile && std.IsMulti) ? CESEnum_BaseType.cesFileMulti : std.BaseType,
+                BaseType = (std.BaseType == CESEnum_BaseType.esBaseTypeLink && std.IsMulti) ? CESEnum_BaseType.esBaseTypeLink : std.BaseType,
                 DataLen = std.DataLen,
                 DataDec = std.DataDec,
                 MatchPattern = std.MatchPattern,
@@ -570,35 +570,35 @@ namespace EsWeb.Controllers
                 std.OtherCanDesign = otherCanDesign;
                 // Auto compression is kept only for image and multi-file types and is cleared for
                 // every other type.
-                if (baseType == CESEnum_BaseType.cesImage || baseType == CESEnum_BaseType.cesFileMulti) std.AutoCompress = autoCompress;
+                if (baseType == CESEnum_BaseType.esBaseTypePic || baseType == CESEnum_BaseType.esBaseTypeLink) std.AutoCompress = autoCompress;
                 else std.AutoCompress = false;
-                if (baseType == CESEnum_BaseType.cesFileMulti)
+                if (baseType == CESEnum_BaseType.esBaseTypeLink)
                 {
-                    baseType = CESEnum_BaseType.cesFile;
+                    baseType = CESEnum_BaseType.esBaseTypeLink;
                     std.IsMulti = true;
                 }
                 std.BaseType = baseType;
                 switch (std.BaseType)
                 {
-                    case CESEnum_BaseType.cesNum:
+                    case CESEnum_BaseType.esBaseTypeNum:
                         std.DataLen = dataLen;
                         std.DataDec = dataDec;
                         break;
-                    case CESEnum_BaseType.cesString:
+                    case CESEnum_BaseType.esBaseTypeString:
                         std.DataLen = dataLen;
                         break;
-                    case CESEnum_BaseType.cesDate:
+                    case CESEnum_BaseType.esBaseTypeDate:
                         std.TimeFmt = timeFmt;
                         // Date domains have a fixed length of 8, and image and file domains a
                         // fixed length of 256, whatever dataLen was sent.
                         std.DataLen = 8;
                         break;
-                    case CESEnum_BaseType.cesTime:
+                    case CESEnum_BaseType.esBaseTypeDate:
                         break;
-                    case CESEnum_BaseType.cesBoolean:
+                    case CESEnum_BaseType.esBaseTypeNum:
                         break;
-                    case CESEnum_BaseType.cesImage:
-                    case CESEnum_BaseType.cesFile:
+                    case CESEnum_BaseType.esBaseTypePic:
+                    case CESEnum_BaseType.esBaseTypeLink:
                         std.FileSizeLimit = fileSizeLimit;
                         std.FileExt = fileExt;
                         std.DataLen = 256;
@@ -610,7 +610,7 @@ namespace EsWeb.Controllers
 
             // Ignore characters only apply to string domains; for other types the stored value is
             // left unchanged.
-            if (std.BaseType == CESEnum_BaseType.cesString)
+            if (std.BaseType == CESEnum_BaseType.esBaseTypeString)
                 std.IgnoreChar = ignoreChar;
 
             std.MatchPattern = matchPattern;
@@ -651,7 +651,7 @@ namespace EsWeb.Controllers
             // Name, StdType, ClassFullName and Id; id is not used on this path.
             if (noref)//没有引用的数据域
             {
-                ESFillStds stds = ss.GetNoRefInfo(CESEnum_StdType.cesstdOther);
+                ESFillStds stds = ss.GetNoRefInfo(CESEnum_StdType.unknown);
                 result = new System.Data.DataTable();
                 result.Columns.Add("Name");
                 result.Columns.Add("StdType");

@@ -23,7 +23,7 @@ namespace EsWeb.Controllers
             var stds = items.GroupBy(f => f.Type);
             foreach (var g in stds)
             {
-                if (g.Key == CESEnum_StdType.AUTOINC)
+                if (g.Key == CESEnum_StdType.stdAutoId)
                 {
                     var repo = new ESStdAutoIdRepo();
                     repo.Connect(st);
@@ -32,7 +32,7 @@ namespace EsWeb.Controllers
                             EchoError(repo);
                 }
 
-                if (g.Key == CESEnum_StdType.DROPDOWN)
+                if (g.Key == CESEnum_StdType.stdDropdown)
                 {
                     var repo = new ESStdDropdownRepo();
                     repo.Connect(st);
@@ -41,7 +41,7 @@ namespace EsWeb.Controllers
                             EchoError(repo);
                 }
 
-                if (g.Key == CESEnum_StdType.TREE_SEL)
+                if (g.Key == CESEnum_StdType.stdTree)
                 {
                     var repo = new ESStdTreeRepo();
                     repo.Connect(st);
@@ -50,7 +50,7 @@ namespace EsWeb.Controllers
                             EchoError(repo);
                 }
 
-                if (g.Key == CESEnum_StdType.LIST_SEL)
+                if (g.Key == CESEnum_StdType.stdList)
                 {
                     var repo = new ESStdListRepo();
                     repo.Connect(st);
@@ -59,7 +59,7 @@ namespace EsWeb.Controllers
                             EchoError(repo);
                 }
 
-                if (g.Key == CESEnum_StdType.BARCODE_2D)
+                if (g.Key == CESEnum_StdType.std2dBarcode)
                 {
                     var repo = new ESStd2dBarCodeRepo();
                     repo.Connect(st);
@@ -68,7 +68,7 @@ namespace EsWeb.Controllers
                             EchoError(repo);
                 }
 
-                if (g.Key == CESEnum_StdType.ESFORM_NAME)
+                if (g.Key == CESEnum_StdType.stdFormControl)
                 {
                     var repo = new ESStdFormControlRepo();
                     repo.Connect(st);
@@ -285,7 +285,7 @@ namespace EsWeb.Controllers
             bo.UnionDefine = ConvertHelper.ToJsonObj<UnionDefine>(unionDefineJson);
             
             bo.DefineType = (CESEnum_ViewDefineType)defineType;
-            if (bo.DefineType == CESEnum_ViewDefineType.ESDT_CUSTOM)
+            if (bo.DefineType == CESEnum_ViewDefineType.DirectSql)
             {
                 bo.SelectStmt = sql;
                 bo.BaseTables = "";
@@ -542,7 +542,7 @@ namespace EsWeb.Controllers
             var bo = id != 0 ? repo.GetOne(id) : new cESDataSource();
             if (id == 0)
             {
-                bo.DsType = CESEnum_DsType.ESDST_INGREDS;
+                bo.DsType = CESEnum_DsType.ForeignDB;
                 bo.Name = name;
                 bo.DbmsType = type;
             }

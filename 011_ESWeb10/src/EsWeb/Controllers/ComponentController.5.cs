@@ -334,7 +334,7 @@ namespace EsWeb.Controllers
         {
             // Authorised administrators see every map. Other callers see only maps tied to their
             // own user id.
-            cBOs all = GetAllBOsForDesigner(-1, IsAuthAdmin ? 0: UserId, 0, CESEnum_objType.Map);
+            cBOs all = GetAllBOsForDesigner(-1, IsAuthAdmin ? 0: UserId, 0, CESEnum_objType.objMap);
             var ret   = ( from m in all select new { value = m.Id, name = m.Name, obj =  m } );
             return Api( ret );
         }

@@ -191,12 +191,12 @@ namespace EsWeb.Controllers
 
             obj.BGColor = map.BgColor;
             obj.BGImg = !string.IsNullOrEmpty(map.BgImg) ? Util.DeDynamicImgPath(map.BgImg) : "";
-            if (string.IsNullOrEmpty(map.BgImgLayout)) obj.BGImgLayout = CESEnum_BGImgLayout.LayoutFill;
+            if (string.IsNullOrEmpty(map.BgImgLayout)) obj.BGImgLayout = CESEnum_BGImgLayout.Fill;
             else obj.BGImgLayout = (CESEnum_BGImgLayout)int.Parse(map.BgImgLayout);
 
             obj.BaseObj.Name = name;
-            obj.BaseObj.ObjType = CESEnum_objType.emGuideView;
-            obj.BaseObj.OpType = CESEnum_opType.emLocal;
+            obj.BaseObj.ObjType = CESEnum_objType.objUnknown;
+            obj.BaseObj.OpType = CESEnum_opType.opUnknown;
 
             obj.BaseObj.Acl.Clear();
             foreach (AuthParam param in auths)
@@ -546,7 +546,7 @@ namespace EsWeb.Controllers
         {
             id = t.Id,
             name = t.Name,
-            type = CESEnum_StdType.emAutoId,
+            type = CESEnum_StdType.stdAutoId,
             builtIn = false,
             pattern = t.Pattern,
             Reuse = t.Reuse,
@@ -563,7 +563,7 @@ namespace EsWeb.Controllers
         {
             id = t.Id,
             name = t.Name,
-            type = CESEnum_StdType.emDropdown,
+            type = CESEnum_StdType.stdDropdown,
             t.BuiltIn,
             dtname = t.DtName,
             classFullName = t.ClassFullName,

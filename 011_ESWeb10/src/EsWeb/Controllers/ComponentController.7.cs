@@ -93,19 +93,19 @@ namespace EsWeb.Controllers
                 // Only operations that open an object keep ObjId and ObjName. BannerObjId is kept
                 // only for OpenBanner, so values left over from another operation type are not
                 // stored.
-                if (node.Op != CESEnum_NodeOpType.None && node.Op != CESEnum_NodeOpType.OpenUrl && node.Op != CESEnum_NodeOpType.RunProgram)
+                if (node.Op != CESEnum_NodeOpType.opNone && node.Op != CESEnum_NodeOpType.opToWeb && node.Op != CESEnum_NodeOpType.opRunApp)
                 {
                     node.ObjId = ObjId;
                     node.ObjName = ObjName;
-                    if (node.Op == CESEnum_NodeOpType.OpenBanner)
+                    if (node.Op == CESEnum_NodeOpType.opToBannerItem)
                         node.BannerObjId = BannerObjId;
                 }
-                else if (node.Op == CESEnum_NodeOpType.OpenUrl)
+                else if (node.Op == CESEnum_NodeOpType.opToWeb)
                 {
                     node.ToUrl = Url;
                     node.Params = Params;
                 }
-                else if (node.Op == CESEnum_NodeOpType.RunProgram)
+                else if (node.Op == CESEnum_NodeOpType.opRunApp)
                 {
                     node.RunProg = Path;
                     node.Params = Params;

@@ -225,30 +225,30 @@ namespace EsWeb.Controllers
 		{
 			switch (type)
 			{
-				case CESEnum_StdType.StdSecLevel:
-				case CESEnum_StdType.StdExtAcct:
-				case CESEnum_StdType.StdDynamic:
-				case CESEnum_StdType.StdOCR:
+				case CESEnum_StdType.stdFormControl:
+				case CESEnum_StdType.stdFormControl:
+				case CESEnum_StdType.stdDynamic:
+				case CESEnum_StdType.stdOCR:
 					return GetListStd(type);
-				case CESEnum_StdType.StdAutoId:
+				case CESEnum_StdType.stdAutoId:
 					return GetListStdAutoId(parent);
-				case CESEnum_StdType.StdDropDown:
+				case CESEnum_StdType.stdDropdown:
 					return GetListStdDropdown(parent);
-				case CESEnum_StdType.StdTree:
+				case CESEnum_StdType.stdTree:
 					return GetListStdTree(parent);
-				case CESEnum_StdType.StdList:
+				case CESEnum_StdType.stdList:
 					return GetListStdList(parent);
 				// System variables, info collection and any type not listed all fall through to
 				// the info-collection list below.
-				case CESEnum_StdType.StdSysVar:
-				case CESEnum_StdType.StdInfoCollection:
+				case CESEnum_StdType.stdSysvar:
+				case CESEnum_StdType.stdInfoCollection:
 					break;
-				case CESEnum_StdType.Std2dBarcode:
+				case CESEnum_StdType.std2dBarcode:
 					return GetListStdBarCode(parent);
-				case CESEnum_StdType.StdFormControl:
+				case CESEnum_StdType.stdFormControl:
 					return GetListStdFormControl(parent);
 			}
-			return GetListStd(CESEnum_StdType.StdInfoCollection);
+			return GetListStd(CESEnum_StdType.stdInfoCollection);
 		}
 
 		ApiResult GetListStd(CESEnum_StdType type)
@@ -445,7 +445,7 @@ namespace EsWeb.Controllers
 
 		public ApiResult GetStdAutoId(int id = 0)
 		{
-			var tree = GetClassTree(CESEnum_StdType.StdAutoId).Children;
+			var tree = GetClassTree(CESEnum_StdType.stdAutoId).Children;
 			var repo = new ESStdAutoIdRepo();
 			repo.Connect(st);
 			var item = id == 0 ? new ESStdAutoId() : repo.GetOne(id);

@@ -193,7 +193,7 @@ namespace EsWeb.Controllers
             string strLimit = rtf.FileSizeLimit;
             string ext = rtf.FileExt;
             bool autoCompress = rtf.AutoCompress;//自动压缩
-            if (string.IsNullOrEmpty(strLimit) && rtf.BaseType != CESEnum_BaseType.es_filevideo)
+            if (string.IsNullOrEmpty(strLimit) && rtf.BaseType != CESEnum_BaseType.esBaseTypeLink)
             {
                 var eh = CacheHelper.GetESHome(st, false);
                 strLimit = eh.AttLimit;
@@ -741,8 +741,8 @@ namespace EsWeb.Controllers
                     var idNo = arr[1].Split('=')[1];
                     var rcIdMd5 = arr[2].Split('=')[1];
                     CESEnum_PicOrLink t =
-                        idNo.ToLower().StartsWith("p") ? CESEnum_PicOrLink.es_Pic : (idNo.ToLower().StartsWith("l") ? CESEnum_PicOrLink.es_Link : CESEnum_PicOrLink.es_CodingTable);
-                    if (t == CESEnum_PicOrLink.es_CodingTable)
+                        idNo.ToLower().StartsWith("p") ? CESEnum_PicOrLink.ePic : (idNo.ToLower().StartsWith("l") ? CESEnum_PicOrLink.eLink : CESEnum_PicOrLink.none);
+                    if (t == CESEnum_PicOrLink.none)
                     {
                         return NotFound();
                     }
@@ -762,7 +762,7 @@ namespace EsWeb.Controllers
                     {
                         return NotFound();
                     }
-                    if (t == CESEnum_PicOrLink.es_Pic)
+                    if (t == CESEnum_PicOrLink.ePic)
                     {
                         files = cp.GetPicsToLocal(idNo, fileFix, false);
                     }

@@ -48,7 +48,7 @@ namespace EsWeb.Controllers
             string sort = "", int order = 0, string grp = "", string filter = "", string kw = "", string likeFlds = "", string globalFilter = "")
         {
             ESRtTables tabs = (!isWord ? GetTmpTables(rtId, 0) : GetWordTmpTables(rtId));
-            var isAdmin = HasAuth(rtId, Enum_TmpAcl.Design);
+            var isAdmin = HasAuth(rtId, Enum_TmpAcl.eAciDgn);
             bool thumbShowInGrid = false;
             bool mouseEnterShowPic = false;
             bool showRelDocMark = false;
@@ -98,7 +98,7 @@ namespace EsWeb.Controllers
                 thumbShowInGrid = ttProperties.ThumbShowInGrid;
                 mouseEnterShowPic = ttProperties.MouseEnterShowPic;
                 showRelDocMark = ttProperties.ShowRelDocMark;
-                customOrder = (ttProperties.CustomOrd && tabs.First().Style == CESEnum_TabStyle.Style_List);
+                customOrder = (ttProperties.CustomOrd && tabs.First().Style == CESEnum_TabStyle.byRow);
 
                 result = result.Mixin(new
                 {
@@ -125,7 +125,7 @@ namespace EsWeb.Controllers
             }
 
 
-            if (!HasAuth(rtId, Enum_TmpAcl.Select) && !isWord) 
+            if (!HasAuth(rtId, Enum_TmpAcl.eAciR) && !isWord) 
                 return Api(result);
             if (tabs.Count == 0) 
                 return Api(result);
@@ -150,7 +150,7 @@ namespace EsWeb.Controllers
 
             var showField = Util.GetShowField(thisConn.m_oUserOption, "report", ((tabs.AllowSysCol) ? rtId : ""));
 
-            var cross = (tabs.First().Style == CESEnum_TabStyle.Style_Cross && tabs.First().ShowType == CESEnum_CrossTabShowType.Report);
+            var cross = (tabs.First().Style == CESEnum_TabStyle.cross && tabs.First().ShowType == CESEnum_CrossTabShowType.ByDataCount);
             if (cross) size = 0;
 
             var resDS = getData.GetData(rtId, tabs, tabs.First().Name, ref pgIdx, ref shf, thisConn.m_oUserOption,
@@ -205,7 +205,7 @@ namespace EsWeb.Controllers
             if (tabId != 0)
             {
                 var tab = tables.Where(t => t.Id == tabId).FirstOrDefault();
-                var cross = (tab.Style == CESEnum_TabStyle.Style_Cross && tab.ShowType == CESEnum_CrossTabShowType.Report);
+                var cross = (tab.Style == CESEnum_TabStyle.cross && tab.ShowType == CESEnum_CrossTabShowType.ByDataCount);
                 if (cross) size = 0;
                 var resDS = getData.GetData(tab, ref pgIdx, ref shf, rcId, wiId, size, page,
                     cross ? "" : sort, (CESEnum_OrdType)(cross ? 0 : order), "", kw.ToKeywordFilter(), "", tables, thisConn.m_oUserOption, st.loginInfo.userId, false);

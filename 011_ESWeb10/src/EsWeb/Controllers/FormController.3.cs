@@ -61,14 +61,14 @@ namespace EsWeb.Controllers
 				// Date bounds are normalised to short dates. Between extends v2 to 23:59:59 so the
 				// end day is included, and an invalid date falls back to today.
 				if (fld.Type == (int)ESEnum_DataType.Tm)
-					if (dataOp == CESEnum_CompOp.Between || (int)dataOp <= 6 && (itemData == "" || itemData == "0"))
+					if (dataOp == CESEnum_CompOp.opBetween || (int)dataOp <= 6 && (itemData == "" || itemData == "0"))
 					{
-						if (dataOp == CESEnum_CompOp.Between)
+						if (dataOp == CESEnum_CompOp.opBetween)
 						{
 							v1 = Pubfunc.IsDate(v1) ? ConvertHelper.ToDateTime(v1).ToShortDateString() : DateTime.Now.ToShortDateString();
 						}
 
-						v2 = (Pubfunc.IsDate(v2) ? ConvertHelper.ToDateTime(v2) : DateTime.Now).ToShortDateString() + (dataOp == CESEnum_CompOp.Between ? " 23:59:59" : "");
+						v2 = (Pubfunc.IsDate(v2) ? ConvertHelper.ToDateTime(v2) : DateTime.Now).ToShortDateString() + (dataOp == CESEnum_CompOp.opBetween ? " 23:59:59" : "");
 					}
 
 				node.SetAttribute("v1", v1);
@@ -160,9 +160,9 @@ namespace EsWeb.Controllers
 
 		public ApiResult GetDataList(string id, CESEnum_objType type, int page = 1, int size = 0)
 		{
-			if (type == CESEnum_objType.报告)
+			if (type == CESEnum_objType.objUnknown)
 				return GetData(id, false, 0, page, size);
-			else if (type == CESEnum_objType.查看)
+			else if (type == CESEnum_objType.objQry)
 				return QryData(int.Parse(id), page, 0);
 			else
 				return Api();
@@ -227,7 +227,7 @@ namespace EsWeb.Controllers
 					// The HTML path only runs when the export produced content. If UnSignFile
 					// returns a path, the stream is replaced by that file's contents and the file
 					// is deleted.
-					if (exportFileType == CESEnum_ExportFileType.HTML && ms != null && ms.Length > 0)
+					if (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly && ms != null && ms.Length > 0)
 					{
 						var tmpDir = Path.GetFullPath(Util.SesWorkDir(st) + Path.DirectorySeparatorChar + "temp" +
 													  DateTime.Now.Ticks);
@@ -275,7 +275,7 @@ namespace EsWeb.Controllers
 						}
 					}
 
-					if(exportFileType == CESEnum_ExportFileType.WordOrExcelOnly || exportFileType == CESEnum_ExportFileType.HTML)
+					if(exportFileType == CESEnum_ExportFileType.WordOrExcelOnly || exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
 					{
 						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly ? ".xlsx" : ".zip");
 						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
@@ -646,8 +646,8 @@ namespace EsWeb.Controllers
 			if (sysCol)
 			{
 				exportSysCol.Add("_rcid");
-				if (rt.Style != CESEnum_TabStyle.未指定) exportSysCol.Add("_rn");
-				if (rt.Style == CESEnum_TabStyle.母子型) exportSysCol.Add("_cn");
+				if (rt.Style != CESEnum_TabStyle.unknown) exportSysCol.Add("_rn");
+				if (rt.Style == CESEnum_TabStyle.byRow) exportSysCol.Add("_cn");
 			}
 
 			var impSetHidden = hiddencols.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
@@ -674,7 +674,7 @@ namespace EsWeb.Controllers
 				ds.Tables.Add(dt);
 			}
 
-			DBHelper.LogAction(st, Util.GetString(mRm, "R83281", "导出数据清单"), Util.GetString(mRm, "R83281", "导出数据清单"), rtId, "", "", CESEnum_LogType.操作);
+			DBHelper.LogAction(st, Util.GetString(mRm, "R83281", "导出数据清单"), Util.GetString(mRm, "R83281", "导出数据清单"), rtId, "", "", CESEnum_LogType.UserOperation);
 
 			MemoryStream f = EsWeb.Utility.ExportUtil.Export2Excel(ds);
 			if (attach)
@@ -757,7 +757,7 @@ namespace EsWeb.Controllers
 				{
 					Dictionary<string, string> pics;
 					if (fileNameOnly)
-						pics = c.GetPicLinkFileName(CESEnum_PicOrLink.图片, string.Join(",", picIds.Distinct()));
+						pics = c.GetPicLinkFileName(CESEnum_PicOrLink.ePic, string.Join(",", picIds.Distinct()));
 					else
 						pics = c.GetPicsToLocal(string.Join(",", picIds.Distinct()), dir, false);
 
@@ -791,7 +791,7 @@ namespace EsWeb.Controllers
 					var pts = new Dictionary<string, string>();
 					Dictionary<string, string> laks;
 					if (fileNameOnly)
-						laks = c.GetPicLinkFileName(CESEnum_PicOrLink.连接, string.Join(",", laIds.Distinct()));
+						laks = c.GetPicLinkFileName(CESEnum_PicOrLink.eLink, string.Join(",", laIds.Distinct()));
 					else
 						laks = c.GetLinksToLocal(string.Join(",", laIds.Distinct()), dir, pts);
 

@@ -123,7 +123,7 @@ namespace EsWeb.Controllers
             pic.Connect(st);
             pic.PicLinkToLocal(tab, String.Join(",", ids), dic, tmpDir, unzip);
 
-            DBHelper.LogAction(st, Util.GetString(mRm, "R84659", "导出图片/附件"), Util.GetString(mRm, "R84659", "导出图片/附件"), rtId, "", "", CESEnum_LogType.btDowLst);
+            DBHelper.LogAction(st, Util.GetString(mRm, "R84659", "导出图片/附件"), Util.GetString(mRm, "R84659", "导出图片/附件"), rtId, "", "", CESEnum_LogType.Backup);
 
             var zpDic = new Dictionary<string, MemoryStream>();
             if (Directory.Exists(tmpDir))
@@ -288,7 +288,7 @@ namespace EsWeb.Controllers
                 }
             }
             //记录日志
-            DBHelper.LogAction(st, Util.GetString(mRm, "R83281", "导出数据清单"), Util.GetString(mRm, "R81309", "自定义查询") + ":" + qry.Name, "", "", "", CESEnum_LogType.btDowLst);
+            DBHelper.LogAction(st, Util.GetString(mRm, "R83281", "导出数据清单"), Util.GetString(mRm, "R81309", "自定义查询") + ":" + qry.Name, "", "", "", CESEnum_LogType.Backup);
             return strem;
         }
 
@@ -343,11 +343,11 @@ namespace EsWeb.Controllers
                 // With sysCol, _rcid is kept even when reported hidden. _rn is also kept for every
                 // style except single, and _cn only for STYLE_MATRIX_ONE.
                 exportSysCol.Add("_rcid");
-                if (tab.Style != CESEnum_TabStyle.STYLE_SINGLE)
+                if (tab.Style != CESEnum_TabStyle.simple)
                 {
                     exportSysCol.Add("_rn");
                 }
-                if (tab.Style == CESEnum_TabStyle.STYLE_MATRIX_ONE)
+                if (tab.Style == CESEnum_TabStyle.cross)
                 {
                     exportSysCol.Add("_cn");
                 }

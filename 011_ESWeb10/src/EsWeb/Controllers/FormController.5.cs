@@ -74,7 +74,7 @@ namespace EsWeb.Controllers
 
             var tmpRepo = new cTmpRepo();
             tmpRepo.Connect(st);
-            var cTmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.CESEnum_KEY_RTID, false, true);
+            var cTmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esByRt, false, true);
             var name = "";
             var ext = "";
             if (!tmpRepo.GetTmpFile(rtId, ref name, ref ext, (CESEnum_fileFormat)cTmp.FileFormat))
@@ -174,7 +174,7 @@ namespace EsWeb.Controllers
                 var summary = Util.GetString(mRm, "R84309", "导出表单");
                 var detail = summary + ", " + cRep.Desc;
                 DBHelper.LogAction(st, summary, detail, cRep.RtId, rcId2, cRep.WiId,
-                    CESEnum_LogType.LOGTYPE_TEMPLATE_OPT);
+                    CESEnum_LogType.UserOperation);
 
                 //进度90
                 proc?.Invoke(((int)((no * 90 / tblData.Rows.Count) * (oDicPdf.Count <= 0 ? 1 : 0.6))) + 5);
@@ -183,7 +183,7 @@ namespace EsWeb.Controllers
             if (oDicPdf.Count > 0)
             {
                 PdfOperator.Excel2PDF(oDicPdf, p => { proc?.Invoke((int)(60 + p * 0.4)); });
-                if (exportFileType == CESEnum_ExportFileType.FILE_TYPE_EXCEL)
+                if (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
                 {
                     foreach (var str in oDicPdf.Keys)
                     {
@@ -227,7 +227,7 @@ namespace EsWeb.Controllers
             }
             var isPic = System.Text.RegularExpressions.Regex.IsMatch(path, @"(bmp|jpg|jpeg|png|gif)$", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
             var name = Path.GetFileName(path);
-            if (type == CESEnum_PicOrLink.R_PIC) name = name.Substring(name.IndexOf("_") + 1);
+            if (type == CESEnum_PicOrLink.ePic) name = name.Substring(name.IndexOf("_") + 1);
             return _File(path, (!isPic ? "application/" : "images/") + Path.GetExtension(path).TrimStart('.'), name);
         }
 
@@ -353,7 +353,7 @@ namespace EsWeb.Controllers
 
         public ApiResult GetExcelData(string rtId, string key, int tblId, int mainId, string fillerFld, List<InitDataRelModel> rels)
         {
-            CESEnum_fileFormat fileFormat = key.EndsWith(".xls") || key.EndsWith(".xls_") ? CESEnum_fileFormat.CESEnum_FILE_XLS : CESEnum_fileFormat.CESEnum_FILE_XLSX;
+            CESEnum_fileFormat fileFormat = key.EndsWith(".xls") || key.EndsWith(".xls_") ? CESEnum_fileFormat.xls : CESEnum_fileFormat.xlsx;
             var excelPath = st.loginInfo.workDir + Path.DirectorySeparatorChar + key;
             var workRoot = Path.GetFullPath(st.loginInfo.workDir + Path.DirectorySeparatorChar);
             if (!Path.GetFullPath(excelPath).StartsWith(workRoot, StringComparison.OrdinalIgnoreCase)) throw new FileNotFoundException();
@@ -379,7 +379,7 @@ namespace EsWeb.Controllers
                 {
                     notMatchFlds.Add(name);
                 }
-                if (fld.BaseType == CESEnum_BaseType.CESEnum_MACRO_TYPE_DATE)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     if (dt.Columns.Contains(name))
                     {
@@ -395,7 +395,7 @@ namespace EsWeb.Controllers
                         }
                     }
                 }
-                else if (fld.BaseType == CESEnum_BaseType.CESEnum_MACRO_TYPE_FLOAT)
+                else if (fld.BaseType == CESEnum_BaseType.esBaseTypeNum)
                 {
                     if (dt.Columns.Contains(name))
                     {

@@ -26,11 +26,11 @@ namespace EsWeb.Controllers
             {
                 var flda = fld.Name;
                 var fldb = ESDataTypes.DB_CHAR;
-                if (fld.BaseType == CESEnum_BaseType.EsBFT_Num)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypeNum)
                 {
                     fldb = ESDataTypes.DB_NUMERIC;
                 }
-                if (fld.BaseType == CESEnum_BaseType.EsBFT_DateTime)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     fldb = ESDataTypes.DB_DATETIME;
                 }
@@ -81,7 +81,7 @@ namespace EsWeb.Controllers
                                 where = "({0} is null or {0}='')";
                                 // Numeric columns are only tested for null, because comparing them
                                 // with '' would not fit a numeric column.
-                                if (r.BaseType == CESEnum_BaseType.EsBFT_Num)
+                                if (r.BaseType == CESEnum_BaseType.esBaseTypeNum)
                                 {
                                     where = "({0} is null)";
                                 }
@@ -197,7 +197,7 @@ namespace EsWeb.Controllers
                     var sqlCreateTemptable = "";
                     // Image fields are left out of both the staging table and the insert column
                     // list.
-                    var fls = rmt.Fields.Where(f => f.BaseType != CESEnum_BaseType.EsBFT_Image);
+                    var fls = rmt.Fields.Where(f => f.BaseType != CESEnum_BaseType.esBaseTypePic);
                     var temptable = this._tempTableDef(temptableName, fls, ref sqlCreateTemptable, dba.DBMSType);
                     temptable.JoinTrans(dba);
                     // "select *" relies on the staging table's column order matching this column
@@ -272,7 +272,7 @@ namespace EsWeb.Controllers
                                     var ms = new List<string>();
                                     foreach (var f in fls)
                                     {
-                                        if (f.BaseType == CESEnum_BaseType.EsBFT_Char && f.L > 0)
+                                        if (f.BaseType == CESEnum_BaseType.esBaseTypeString && f.L > 0)
                                         {
                                             // For each length-limited character field this scans
                                             // back over the rows of the current chunk and stops at
@@ -383,7 +383,7 @@ namespace EsWeb.Controllers
                     EchoError(esm);
                 }
                 DBHelper.LogAction(this.st, Util.GetString(mRm, "R80697", "初始化数据") + "(" + Util.GetString(mRm, "R81832", "导入数据") + ")",
-                    Util.GetString(mRm, "R80697", "初始化数据") + "(" + Util.GetString(mRm, "R81832", "导入数据") + ")", rtId, "", "", CESEnum_LogType.EsLog_UpdateData);
+                    Util.GetString(mRm, "R80697", "初始化数据") + "(" + Util.GetString(mRm, "R81832", "导入数据") + ")", rtId, "", "", CESEnum_LogType.UserOperation);
                 return this.Api();
             }
             else
@@ -547,7 +547,7 @@ namespace EsWeb.Controllers
             var mt = tabs.Find(f => f.Id == initdata.MainTblId);
             // The pk attribute lists every main-table field that is not an auto-number field. If
             // none remain, the import stops with an error.
-            var ids = mt.Fields.Where(f => f.BaseType != CESEnum_BaseType.EsBFT_AutoNumber);
+            var ids = mt.Fields.Where(f => f.BaseType != CESEnum_BaseType.esBaseTypeNum);
             if (ids.Count() == 0)
             {
                 EchoError(-1, Util.GetString(mRm, "R54962", "系统初始化的时候不能使用系统自动编号类型的字段作为唯一主键"));

@@ -46,7 +46,7 @@ namespace EsWeb.Controllers
                     //记录以及使用的非标ID
                     Pubfunc.f_appItemToList(f.Id.ToString(), ref strUsedIds);
                     //分析列表填充引用
-                    if (f.StdType == CESEnum_StdType.LinkList && !string.IsNullOrEmpty(f.ListFill))
+                    if (f.StdType == CESEnum_StdType.stdList && !string.IsNullOrEmpty(f.ListFill))
                     {
                         // ListFill holds comma-separated "source->target" pairs, e.g.
                         // "a->12,b->15" records 12 and 15 as referenced ids; an entry without "->"
@@ -143,7 +143,7 @@ namespace EsWeb.Controllers
 
             var stds = GetWordStdFlds(rtId);
             var std1s = from f in stds
-                        where f.StdType == CESEnum_StdType.LinkList //其余类型暂不支持
+                        where f.StdType == CESEnum_StdType.stdList //其余类型暂不支持
                         select new
                         {
                             name = f.Code,
@@ -152,9 +152,9 @@ namespace EsWeb.Controllers
                             title = f.DefaultValue,
                             readOnly = f.ReadOnly,
                             caption = f.Name,
-                            inputVar = f.StdType == CESEnum_StdType.LinkInput ? f.ListFill : "",
+                            inputVar = f.StdType == CESEnum_StdType.stdDynamic ? f.ListFill : "",
                             optFilter = f.SValid,
-                            isList = (f.StdType == CESEnum_StdType.LinkList)
+                            isList = (f.StdType == CESEnum_StdType.stdList)
                         };
 
             System.Collections.Generic.Dictionary<int, object> stdListObj = new Dictionary<int, object>();
@@ -164,7 +164,7 @@ namespace EsWeb.Controllers
                 .Where( p=> (p.valType == ESParamType.UserInput || p.valType==ESParamType.External || p.valType==ESParamType.System) && p.tid>0)
                 .Select(p => p.tid)
                 .Union(std1s.Where(
-                f => f.stdType == CESEnum_BaseType.StdEnum
+                f => f.stdType == CESEnum_BaseType.esBaseTypeString
                 ).Select(
                 f => f.stdId)))
             {
@@ -208,7 +208,7 @@ namespace EsWeb.Controllers
             ESTmpWordRepo repo = new ESTmpWordRepo();
             repo.Connect(st);
 
-            ESTmpWord tmp = repo.GetOne(rtId, ESBase.Consts.CASCommon.CESEnum_KeyName.rtId, withTmpFile, "", false, getSub);
+            ESTmpWord tmp = repo.GetOne(rtId, ESBase.Consts.CASCommon.CESEnum_KeyName.esByRt, withTmpFile, "", false, getSub);
             if (tmp == null) EchoError(repo);
 
             return tmp;
@@ -271,8 +271,8 @@ namespace EsWeb.Controllers
             {
                 FuncName = ESBase.Consts.mRm.GetString("R84196"),
                 OpDesc = ESBase.Consts.mRm.GetString("R84109") + ":" + tmp.RtName + "," + ESBase.Consts.mRm.GetString("R84196"),
-                AppNo = CESEnum_AppNo.Print,
-                LogType = CESEnum_LogType.UserOp,
+                AppNo = CESEnum_AppNo.WebUpload,
+                LogType = CESEnum_LogType.UserOperation,
                 RtId = tmp.RtId,
                 RtName = tmp.RtName
             };
@@ -334,15 +334,15 @@ namespace EsWeb.Controllers
             MakeInputFldData(data, kvStds, tabs);//处理字段
 
             //文件输出名规则
-            string fileName = tmp.MakeFileName(CESEnum_TmpWordNamingRule.TestName, data, "", tabs);
+            string fileName = tmp.MakeFileName(CESEnum_TmpWordNamingRule.none, data, "", tabs);
             // The ticks name keeps files apart; the PDF is expected beside it with the same base
             // name and a .pdf extension.
-            string fPath = Util.SesWorkDir(st) + Path.DirectorySeparatorChar + DateTime.Now.Ticks + (tmp.ExportFileType != CESEnum_ExportFileType.OnlyWord ? tmp.FileExt(true) : ".pdf");
+            string fPath = Util.SesWorkDir(st) + Path.DirectorySeparatorChar + DateTime.Now.Ticks + (tmp.ExportFileType != CESEnum_ExportFileType.WordOrExcelOnly ? tmp.FileExt(true) : ".pdf");
             int n = XmlWord.FillDataToWord(tmp, data, fPath, st);
 
             /*文档输出*/
             List<Object> files = new List<Object>();
-            if (tmp.ExportFileType == CESEnum_ExportFileType.OnlyWord || tmp.ExportFileType == CESEnum_ExportFileType.Both)
+            if (tmp.ExportFileType == CESEnum_ExportFileType.WordOrExcelOnly || tmp.ExportFileType == CESEnum_ExportFileType.All)
             {
                 string tkw = "tw" + DateTime.Now.Ticks;
                 if (System.IO.File.Exists(fPath))
@@ -351,7 +351,7 @@ namespace EsWeb.Controllers
                     files.Add(Util.FileResult(Cache, tkw));
                 }
             }
-            if (tmp.ExportFileType == CESEnum_ExportFileType.OnlyPdf || tmp.ExportFileType == CESEnum_ExportFileType.Both)
+            if (tmp.ExportFileType == CESEnum_ExportFileType.PdfOnly || tmp.ExportFileType == CESEnum_ExportFileType.All)
             {
                 string tkp = "tp" + DateTime.Now.Ticks;
                 string fPathPdf = Path.GetDirectoryName(fPath) + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(fPath) + ".pdf";
@@ -507,7 +507,7 @@ namespace EsWeb.Controllers
                         WordData wd = new WordData();
                         wd.BaseType = f.BaseType;
                         wd.DataFormat = f.DataFormat;
-                        if (f.BaseType == CESEnum_BaseType.Image)
+                        if (f.BaseType == CESEnum_BaseType.esBaseTypePic)
                         {
                             // An image field keeps a null value when its picture number was not
                             // fetched.
@@ -571,7 +571,7 @@ namespace EsWeb.Controllers
             repoFillStds.Connect(st);
             var fillStds = repoFillStds.GetAll(
                 new CESFilterType.CESType_FilterDropdown() 
-                {   stdType = CESEnum_StdType.StdEnum,
+                {   stdType = CESEnum_StdType.stdDropdown,
                     Ids = string.Join(",", fdbTabs.Select(t => t.StdId).Distinct())
                 });
 

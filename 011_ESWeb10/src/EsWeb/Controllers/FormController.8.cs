@@ -70,7 +70,7 @@ namespace EsWeb.Controllers
                     };
                     // A picture value whose id found no path is left without a Val, but it still
                     // takes its slot so the list stays aligned with the rows.
-                    if (f.fld.BaseType == CESEnum_BaseType.PIC)
+                    if (f.fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                     {
                         if (val != null && picPath.ContainsKey(val.ToString()))
                             ((WordData)newVal).Val = picPath[val.ToString()];
@@ -99,7 +99,7 @@ namespace EsWeb.Controllers
                         {
                             // For a single-record style the newer rule's values replace the
                             // earlier ones. Any other style appends rows to the existing list.
-                            if(rule.FillManner.DestTabStyle == CESEnum_TabStyle.one)
+                            if(rule.FillManner.DestTabStyle == CESEnum_TabStyle.simple)
                             {
                                 oldRow[k] = destRow[k];
                             }
@@ -351,13 +351,13 @@ namespace EsWeb.Controllers
             
             // A record-type link picks its target through GetFldLinkOptionRt. When that gives
             // nothing the call returns an empty result and no record is opened.
-            if (qryFld.LinkType == Enum_LinkType.rtLink)
+            if (qryFld.LinkType == Enum_LinkType.eLinkToRt)
             {
                 flink = GetFldLinkOptionRt(qryFld, fldValsDic, qrys);
                 if(flink == null)
                     return Api();
             }
-            else if(qryFld.LinkType == Enum_LinkType.lkLink)
+            else if(qryFld.LinkType == Enum_LinkType.eLinkToURL)
             {
                 // A URL link returns the built address straight away and skips all the record
                 // permission checks below.
@@ -387,7 +387,7 @@ namespace EsWeb.Controllers
             var readOnly = false;
             // This mode only ever shows an existing record, so when there is no latest record
             // there is nothing to open.
-            if (flink.LinkEditMode == CESEnum_linkOpenType.LatestRc_oldShow_noWrite && string.IsNullOrEmpty(rcid))
+            if (flink.LinkEditMode == CESEnum_linkOpenType.Show && string.IsNullOrEmpty(rcid))
             {
                 return Api();
             }
@@ -396,20 +396,20 @@ namespace EsWeb.Controllers
             // limited by a record range.
             if (!bHasRcRange)
             {
-                hasTmpAcl_mgr = m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.TmpAcl_rc_upd_acl);
+                hasTmpAcl_mgr = m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciU);
             }
             
             // Modes that show an existing record without writing need read permission, but only
             // when the link checks authorisation.
-            if (flink.LinkEditMode == CESEnum_linkOpenType.LatestRc_oldShow_noWrite || (flink.LinkEditMode == CESEnum_linkOpenType.NewRc_ifEmpty_latest_no_write && rcid != ""))
+            if (flink.LinkEditMode == CESEnum_linkOpenType.Show || (flink.LinkEditMode == CESEnum_linkOpenType.editOrCreate && rcid != ""))
             {
-                if(flink.CheckAuth && !m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.TmpAcl_rc_read_acl)) //如果只读权限没有
+                if(flink.CheckAuth && !m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR)) //如果只读权限没有
                     return Api("noauth");
                 readOnly = true;
             }
-            else if (flink.LinkEditMode == CESEnum_linkOpenType.newRc_noWrite || (flink.LinkEditMode == CESEnum_linkOpenType.NewRc_ifEmpty_place_window && rcid == "") || (flink.LinkEditMode == CESEnum_linkOpenType.NewRc_ifEmpty_latest_no_write && rcid == ""))
+            else if (flink.LinkEditMode == CESEnum_linkOpenType.create || (flink.LinkEditMode == CESEnum_linkOpenType.showOrCreate && rcid == "") || (flink.LinkEditMode == CESEnum_linkOpenType.editOrCreate && rcid == ""))
             {
-                if (!m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.TmpAcl_rc_create))
+                if (!m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciC))
                     return Api("noauth");
             }            
             else
@@ -417,9 +417,9 @@ namespace EsWeb.Controllers
                 // In every other mode, edit permission keeps the record writable. Without it the
                 // record opens read-only, and when CheckAuth is set read permission is also
                 // required.
-                if(!m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.TmpAcl_rc_upd_acl))
+                if(!m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciU))
                 {
-                    if (flink.CheckAuth && !m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.TmpAcl_rc_read_acl)) //如果只读权限没有
+                    if (flink.CheckAuth && !m.GetTmpAcl_withUser(fdRelaRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR)) //如果只读权限没有
                         EchoError(m);
                     readOnly = true;
                 }
@@ -436,7 +436,7 @@ namespace EsWeb.Controllers
                 isRc = !string.IsNullOrEmpty(rcid) ? isRc : 0,
                 weRtName = weRtName,//案件名标题
                 hasTmpAcl_mgr = hasTmpAcl_mgr ? 1 : 0,//临时授权：是否管理权限
-                hasAcl_mgr = loadMutiRc && hasTmpAcl_mgr && (flink.LinkEditMode == CESEnum_linkOpenType.LatestRc_place_baseCondRc || flink.LinkEditMode == CESEnum_linkOpenType.NewRc_ifEmpty_place_window) && !string.IsNullOrEmpty(rcid),//添加url参数 判定窗口是否需要参考
+                hasAcl_mgr = loadMutiRc && hasTmpAcl_mgr && (flink.LinkEditMode == CESEnum_linkOpenType.showOrCreate || flink.LinkEditMode == CESEnum_linkOpenType.showOrCreate) && !string.IsNullOrEmpty(rcid),//添加url参数 判定窗口是否需要参考
             };
             var argsDic = GetFldLinkTransPara(link_Params);
             var hasargs = argsDic.Count > 0;

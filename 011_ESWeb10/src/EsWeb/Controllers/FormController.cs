@@ -55,7 +55,7 @@ namespace EsWeb.Controllers
             {
                 var d = 0;
                 // Query objects also return their query id. The other types return 0.
-                if (o.ObjType == CESEnum_objType.Qry)
+                if (o.ObjType == CESEnum_objType.objQry)
                 {
                     var qryrepo = new ESQryRepo().Connect(st);
                     var qry = qryrepo.GetOneByObjId(id);
@@ -196,7 +196,7 @@ namespace EsWeb.Controllers
                                 m.Id = "outLink" + ol.Id;
                                 m.Menu = ol.ClassName;
                                 m.MenuPath = ol.ClassFullName;
-                                m.ObjType = CESEnum_objType.OutLink;
+                                m.ObjType = CESEnum_objType.objBanner;
                                 m.Path = parapath;
                                 dataM.Add(m);
                             }
@@ -210,11 +210,11 @@ namespace EsWeb.Controllers
             foreach (CESType_ESMenuItem it in dataM)
             {
                 MenuItem l2 = a;
-                if (it.ObjType == CESEnum_objType.URL)
+                if (it.ObjType == CESEnum_objType.objBanner)
                 {
                     continue;
                 }
-                if (!useBI && it.ObjType == CESEnum_objType.BI)
+                if (!useBI && it.ObjType == CESEnum_objType.objDashBoard)
                 {
                     continue;
                 }
@@ -260,7 +260,7 @@ namespace EsWeb.Controllers
                     tmp1home = it;
                 }
                 MenuItem l2 = a;
-                if (it.ObjType == CESEnum_objType.URL)
+                if (it.ObjType == CESEnum_objType.objBanner)
                 {
                     var c = l4.Children;
                     c.Add(new MenuItem()
@@ -271,7 +271,7 @@ namespace EsWeb.Controllers
                     });
                     continue;
                 }
-                if (!useBI && it.ObjType == CESEnum_objType.BI)
+                if (!useBI && it.ObjType == CESEnum_objType.objDashBoard)
                 {
                     continue;
                 }
@@ -307,12 +307,12 @@ namespace EsWeb.Controllers
                 var l5 = new MenuItem()
                 {
                     Name = it.Name,
-                    Type = it.ObjType == CESEnum_objType.BI ? "BI" : it.ItmType,
-                    Data = it.ObjType == CESEnum_objType.BI ? new { url = string.Format(biurlfmt, it.Id) } : null,
+                    Type = it.ObjType == CESEnum_objType.objDashBoard ? "BI" : it.ItmType,
+                    Data = it.ObjType == CESEnum_objType.objDashBoard ? new { url = string.Format(biurlfmt, it.Id) } : null,
                     Id = it.Id,
                     Icon = icopath
                 };
-                if (it.ObjType == CESEnum_objType.Temp)
+                if (it.ObjType == CESEnum_objType.objUnknown)
                 {
                     // A template marked false in the web-fillable map loses the "C" from its item
                     // type.
@@ -333,7 +333,7 @@ namespace EsWeb.Controllers
                     l2.Children.Add(l5);
                 }
                 //add condition
-                if (it.ObjType == CESEnum_objType.Temp || it.ObjType == CESEnum_objType.Qry)
+                if (it.ObjType == CESEnum_objType.objUnknown || it.ObjType == CESEnum_objType.objQry)
                 {
                     // Attaches the saved filters of this template or query beneath its menu entry.
                     // The "-qry" suffix depends on the entry's type being "V".
@@ -351,13 +351,13 @@ namespace EsWeb.Controllers
                 }
                 // For BI items the URL built with biurlfmt is overwritten here, from a fresh home
                 // lookup, with the token placed before objId.
-                if (it.ObjType == CESEnum_objType.BI)
+                if (it.ObjType == CESEnum_objType.objDashBoard)
                 {
                     l5.Type = "BI";
                     l5.Id = it.Id;
                     l5.Data = new { url = CacheHelper.GetESHome(st, false).GetBIUrl(st.server) + "/Home/Board?QZToken=" + st.loginInfo.authToken + "&objId=" + it.Id };
                 }
-                if (it.ObjType == CESEnum_objType.OutLink)
+                if (it.ObjType == CESEnum_objType.objBanner)
                 {
                     l5.Type = it.ItmType;
                     l5.Id = it.Id;
@@ -370,7 +370,7 @@ namespace EsWeb.Controllers
             }
 
             int wicount = 0;
-            if (this.thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.Always || (this.thisConn.m_oUserOption.ShowTodo || this.thisConn.m_oUserOption.ShowDoing))
+            if (this.thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.all || (this.thisConn.m_oUserOption.ShowTodo || this.thisConn.m_oUserOption.ShowDoing))
             {
                 var tify = new MenuItem()
                 {
@@ -378,7 +378,7 @@ namespace EsWeb.Controllers
                     Name = ""
                 };
                 a.Children.Insert(0, tify);
-                var tnodes = repo.GetWiTree(UserId, CESEnum_wiState.Ignore, st.loginInfo.agentId, 0, "", "",sId);
+                var tnodes = repo.GetWiTree(UserId, CESEnum_wiState.wiState_No, st.loginInfo.agentId, 0, "", "",sId);
                 if (repo.ErrNumber != 0)
                 {
                     EchoError(repo);

@@ -20,7 +20,7 @@ namespace EsWeb.Controllers
 			int readonlyType = 0;
 			cBOs allBOsForDesigner = GetAllBOsForDesigner(num, userId, readonlyType, new CESEnum_objType[]
 			{
-				CESEnum_objType.cESBanner
+				CESEnum_objType.objBanner
 			});
 			cESBannerRepo cESBannerRepo = new cESBannerRepo();
 			cESBannerRepo.Connect(st, "", "");
@@ -43,12 +43,12 @@ namespace EsWeb.Controllers
 		{
 			return GetAllBOsForDesigner(-1, !IsAuthAdmin ? UserId : 0, 0, new CESEnum_objType[]
 			{
-				CESEnum_objType.cESDb, 
-				CESEnum_objType.cESPage, 
-				CESEnum_objType.cESBillPrintModel, 
-				CESEnum_objType.cESReport, 
-				CESEnum_objType.cESMapModel, 
-				CESEnum_objType.cESToolPrintModel
+				CESEnum_objType.objRt, 
+				CESEnum_objType.objBanner, 
+				CESEnum_objType.objRt, 
+				CESEnum_objType.objQry, 
+				CESEnum_objType.objMap, 
+				CESEnum_objType.objRt
 			});
 		}
 
@@ -171,7 +171,7 @@ namespace EsWeb.Controllers
 					bool flag6 = bo.ClassId == 0;
 					if (flag6)
 					{
-						bool flag7 = bo.ObjType == CESEnum_objType.cESMapModel;
+						bool flag7 = bo.ObjType == CESEnum_objType.objMap;
 						if (flag7)
 						{
 							menuItem4.Children.Add(this.MakeMenuItem(bo));
@@ -400,7 +400,7 @@ namespace EsWeb.Controllers
 				cESQry one = esqryRepo.GetOne(int.Parse(id), true, 0, false);
 				foreach (cESQryFld i in one.Flds)
 				{
-					bool flag = i.BaseType == CESEnum_BaseType.cESDate || i.BaseType == CESEnum_BaseType.cESEventDate || i.BaseType == CESEnum_BaseType.cESTime;
+					bool flag = i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate;
 					if (flag)
 					{
 						dictionary.Add(i.FldId, string.Format("{0}.{1}", one.Ds.DtName, i.FldName));
@@ -410,7 +410,7 @@ namespace EsWeb.Controllers
 				{
 					foreach (cESQryFld i3 in i2.Flds)
 					{
-						bool flag2 = i3.BaseType == CESEnum_BaseType.cESDate || i3.BaseType == CESEnum_BaseType.cESEventDate || i3.BaseType == CESEnum_BaseType.cESTime;
+						bool flag2 = i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate;
 						if (flag2)
 						{
 							dictionary.Add(i3.FldId, string.Format("{0}.{1}", one.Ds.DtName, i3.FldName));
@@ -433,7 +433,7 @@ namespace EsWeb.Controllers
 						bool flag3 = !i5.IsVirtual;
 						if (flag3)
 						{
-							bool flag4 = i5.BaseType == CESEnum_BaseType.cESDate || i5.BaseType == CESEnum_BaseType.cESEventDate || i5.BaseType == CESEnum_BaseType.cESTime;
+							bool flag4 = i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate;
 							if (flag4)
 							{
 								dictionary.Add(i5.Id, string.Format("{0}.{1}", i4.Name, i5.Name));
@@ -490,8 +490,8 @@ namespace EsWeb.Controllers
 			{
 				cBOs objs = this.GetAllBOsForDesigner(-1, 0, 0, new CESEnum_objType[]
 				{
-					CESEnum_objType.cESDb, 
-					CESEnum_objType.cESPage
+					CESEnum_objType.objRt, 
+					CESEnum_objType.objBanner
 				});
 				IEnumerable<object> Items = from t in it.Items
 				where objs.ContainsId(t.ObjId)

@@ -102,7 +102,7 @@ namespace EsWeb.Controllers
                 }
                 else
                 {
-                    if (AccUser.Options.MbFirstPage == CESEnum_MbFirstPage.tpTodo)
+                    if (AccUser.Options.MbFirstPage == CESEnum_MbFirstPage.Todo)
                         host = "~/iesweb/m.html#/todo";
                     else
                         host = "~/iesweb/m.html#/desk";
@@ -180,12 +180,12 @@ namespace EsWeb.Controllers
             errMsg = "";
             bool IsLock = false;
             bool loginRet = false;
-            CESEnum_LoginErrResult errFlag = CESEnum_LoginErrResult.elNoError;
+            CESEnum_LoginErrResult errFlag = CESEnum_LoginErrResult.kLoginNoError;
             try
             {
                 loginRet = LoginFromMobile(ref jwtToken, ref user,
                     StateManager.ServerInfo.Host, StateManager.ServerInfo.Port, db,
-                    uid, "", ref IsLock, ref errFlag, CESEnum_LoginType.ltFeishu, 2,
+                    uid, "", ref IsLock, ref errFlag, CESEnum_LoginType.logFs, 2,
                     0, "", "", 0L, "", "", FsAppId);
 
                 if (!loginRet)

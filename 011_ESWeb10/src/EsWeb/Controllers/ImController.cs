@@ -43,7 +43,7 @@ namespace EsWeb.Controllers
                 if (imClient != null)
                 {
                     imClient.Recv += DealImMsg;
-                    imClient.Send(CreateImLoginMsg(CESEnum_IMesop.IMop_Login).ToXml());
+                    imClient.Send(CreateImLoginMsg(CESEnum_IMesop.esopLogin).ToXml());
                     SessionState.Instance[$"im {st.loginInfo.sesId}"] = imClient;
                     bSocket = true;
                 }
@@ -95,7 +95,7 @@ namespace EsWeb.Controllers
 
             string msgTime = now.ToLongTimeString();
             string msgFrom = oM.MsgInfo.FromDisp;
-            string msgInfo = oM.MsgInfo.SourceType != CESEnum_ImQSourceType.ESUM_Normal ? oM.MsgInfo.Body : (oM.MsgInfo.Body.Length <= 200 ? oM.MsgInfo.Body : oM.MsgInfo.Body.Substring(0,200) + "...");
+            string msgInfo = oM.MsgInfo.SourceType != CESEnum_ImQSourceType.none ? oM.MsgInfo.Body : (oM.MsgInfo.Body.Length <= 200 ? oM.MsgInfo.Body : oM.MsgInfo.Body.Substring(0,200) + "...");
              
             umsg = new
             {
@@ -108,9 +108,9 @@ namespace EsWeb.Controllers
                 esop = oM.MsgInfo.ESop,
                 sesId = st.loginInfo.sesId
             };
-            if ((oM.MsgInfo.SourceType == CESEnum_ImQSourceType.ESUM_EditTask ||
-                 oM.MsgInfo.SourceType == CESEnum_ImQSourceType.ESUM_TBJScore ||
-                 oM.MsgInfo.SourceType == CESEnum_ImQSourceType.ESUM_BJPigai))
+            if ((oM.MsgInfo.SourceType == CESEnum_ImQSourceType.none ||
+                 oM.MsgInfo.SourceType == CESEnum_ImQSourceType.none ||
+                 oM.MsgInfo.SourceType == CESEnum_ImQSourceType.none))
             {
                 cESM todo = new cESM();
                 todo.Connect(st);
@@ -149,7 +149,7 @@ namespace EsWeb.Controllers
             imq.Connect(st);
             CESType_ImFilter f = new CESType_ImFilter()
             {
-                State = CESEnum_ImQSendState.ESUMS_NOSend,
+                State = CESEnum_ImQSendState.notSend,
                 Content = "20请及时填报 @ 模板。"
             };
             int r = 0;
@@ -163,7 +163,7 @@ namespace EsWeb.Controllers
                 cMsgInfoNew newMsg = new cMsgInfoNew();
                 newMsg.MsgInfo.FromDisp = "aaa";
                 newMsg.MsgInfo.SourceId = "173.1";
-                newMsg.MsgInfo.SourceType = CESEnum_ImQSourceType.ESUM_Stat;
+                newMsg.MsgInfo.SourceType = CESEnum_ImQSourceType.none;
                 newMsg.MsgInfo.Body = RS.fieldsText["内容"];
                 DealImMsg(newMsg);
 

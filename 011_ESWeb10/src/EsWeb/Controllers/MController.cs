@@ -66,12 +66,12 @@ namespace EsWeb.Controllers
             ESServerInfo serverinfo = StateManager.ServerInfo;
             if (serverinfo.Host == "")
             {
-                m_err.SetError("需要系统管理员先做初始设置，然后您才能在手机上操作。", CESEnum_ErrType.DEFAULT);
+                m_err.SetError("需要系统管理员先做初始设置，然后您才能在手机上操作。", CESEnum_ErrType.Customed);
             }
 
             StateManager.TLoginFrom from = StateManager.CheckLoginType(Request.UserAgent);
 
-            CESEnum_LoginErrResult retloginresult = CESEnum_LoginErrResult.eLOEr_ANY;
+            CESEnum_LoginErrResult retloginresult = CESEnum_LoginErrResult.kLoginError;
             string strToken = "";
 
             bool bRedriectToHttps = false;
@@ -192,11 +192,11 @@ namespace EsWeb.Controllers
 
             if (confirm)
             {
-                rep.UpdState(token, tk.UserLogin, ESEnum_TokenState.Confirm);
+                rep.UpdState(token, tk.UserLogin, ESEnum_TokenState.used);
             }
             else
             {
-                rep.UpdState(token, "", ESEnum_TokenState.Valid);
+                rep.UpdState(token, "", ESEnum_TokenState.unused);
             }
 
             return Api();

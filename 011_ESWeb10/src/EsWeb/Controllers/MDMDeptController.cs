@@ -164,7 +164,7 @@ namespace EsWeb.Controllers
                                         else
                                         {
                                             dept = new ESDept();
-                                            dept.Id = DBHelper.GetSysId(dba, CESEnum_SysId.esdepts);
+                                            dept.Id = DBHelper.GetSysId(dba, CESEnum_SysId.SysIdDeptId);
                                             dept.No = desc1;
                                             _depts.Add(desc1, dept);
                                         }

@@ -116,7 +116,7 @@ namespace EsWeb.Controllers
                                     if (oUsers.ContainsKey(mdmUser.DESC6.ToLower()))
                                     {
                                         ESUser oUser = oUsers.Item(mdmUser.DESC6.ToLower());
-                                        oUser.UType = CESEnum_UserType.IS_USER;
+                                        oUser.UType = CESEnum_UserType.General;
                                         if (!string.IsNullOrEmpty(mdmUser.DESC8)){
                                             ESDept oDept = oDepts.Item(mdmUser.DESC8);
                                             if (oDept != null){

@@ -191,7 +191,7 @@ namespace EsWeb.Controllers
                     FldId = fldId <= 0 ? 0 : fldId,
                     TabId = fldId <= 0 ? 0 : rts.FindFld(fldId).Id,
                     SysVar = fldId == 0 ? filter.FldId : "",
-                    UseType = filter.UseText ? Enum_MbFldUseType.Default : Enum_MbFldUseType.RefBeTrigger
+                    UseType = filter.UseText ? Enum_MbFldUseType.Default : Enum_MbFldUseType.Default
                 });
             }
             #endregion
@@ -206,7 +206,7 @@ namespace EsWeb.Controllers
                     FldId = fldId <= 0 ? 0 : fldId,
                     TabId = fldId <= 0 ? 0 : rts.FindFld(fldId).Id,
                     SysVar = fldId == 0 ? totalFld : "",
-                    UseType = Enum_MbFldUseType.Hidden
+                    UseType = Enum_MbFldUseType.Default
                 });
             }
 
@@ -222,7 +222,7 @@ namespace EsWeb.Controllers
             inv.ItemAdvs.Clear();
             foreach (var item in spec.items)
             {
-                if (item.typ == Enum_MbInventoryItemAdvShowType.Fld)
+                if (item.typ == Enum_MbInventoryItemAdvShowType.isField)
                 {
                     foreach (ESRtTable rt in rts)
                     {

@@ -218,7 +218,7 @@ namespace EsWeb.Controllers
             {
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(st, "", "");
-                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.id, false, false);
+                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
                 if (tmp != null)
                 {
                     forbiddenSearch = tmp.Prop.ForbiddenSearch;
@@ -336,7 +336,7 @@ namespace EsWeb.Controllers
             {
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(st, "", "");
-                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.id, false, false);
+                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
                 if (tmp != null)
                 {
                     forbiddenSearch = tmp.Prop.ForbiddenSearch;
@@ -367,7 +367,7 @@ namespace EsWeb.Controllers
             List<object> rtnFlds = new List<object>();
 
             MbScenarioRepository msrepo = new MbScenarioRepository(st);
-            MbScenario ms = msrepo.GetOne(rtId, Enum_ScenarioType.mbWfSet, dealer.TaskId);
+            MbScenario ms = msrepo.GetOne(rtId, Enum_ScenarioType.WorkFlow, dealer.TaskId);
 
             ESRtTableRepo rtRepo = new ESRtTableRepo();
             rtRepo.Connect(st, "", "");
@@ -415,7 +415,7 @@ namespace EsWeb.Controllers
                         }
                         // Local-day timestamps are reformatted to a yyyy-MM-dd date, because the
                         // front-end to-do script cannot parse the extended date type.
-                        if (rtFld.SpecialBaseType == CESEnum_SpecialBaseType.timestampoflocalday && !string.IsNullOrWhiteSpace(value))
+                        if (rtFld.SpecialBaseType == CESEnum_SpecialBaseType.dateortime && !string.IsNullOrWhiteSpace(value))
                         {
                             //前端待办处理javascript无法解析DateTimeExtend,
                             DateTime dt = DateTime.Parse(value);
@@ -1356,7 +1356,7 @@ namespace EsWeb.Controllers
             // again by alias.
             if (opt == null || opt.AppId == 0) //若没有有效的对象，通过Alias查找一次。
             {
-                opt = appRepo.GetOne(CESEnum_KeyName.Alias, app);
+                opt = appRepo.GetOne(CESEnum_KeyName.esByAlias, app);
                 if (appRepo.ErrNumber != 0)
                 {
                     EchoError(appRepo);

@@ -38,12 +38,12 @@ namespace EsWeb.Controllers
                 FldUiProp fuiProp = null;
 
                 var xlcss = "";
-                if (ri.ShowType == Enum_MbInventoryItemAdvShowType.FldAndPart)
+                if (ri.ShowType == Enum_MbInventoryItemAdvShowType.isField)
                 {
                     // In a form-style table an entry may point at another table. From here on, dt
                     // and rtt are reassigned for every later entry in this call, not just for this
                     // one.
-                    if (rtt.Style == CESEnum_TabStyle.form && ri.RttId != rtt.Id)
+                    if (rtt.Style == CESEnum_TabStyle.simple && ri.RttId != rtt.Id)
                     {
                         var outTableName = fm.MbFormData.GetTableNameByRttId(ri.RttId);
                         dt = fm.MbFormData.FormTables[outTableName];
@@ -65,17 +65,17 @@ namespace EsWeb.Controllers
                     // The special base type overrides the layout's base type with a control code.
                     // A statusRef field shows as code 61 when a QR style is asked for, otherwise
                     // 62.
-                    if (rt.SpecialBaseType == CESEnum_SpecialBaseType.catalog) bt = 71;
+                    if (rt.SpecialBaseType == CESEnum_SpecialBaseType.str) bt = 71;
                     //如果控件显示为二维码方式
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.statusRef) bt = (ri.InputStyle == "qrEncode" || rt.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.QrCode) ? 61 : 62;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.qrCode) bt = 65;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.url) bt = (ri.InputStyle == "qrEncode" || rt.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.kUseTypeIsEncode) ? 61 : 62;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.qrcode) bt = 65;
                     else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.location) bt = 16;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.place) bt = 17;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.barcode) bt = 20;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.attachment) bt = 30;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.recorder) bt = 31;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.writer) bt = 32;
-                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.bigAtt) bt = 33;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.addr) bt = 17;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.qrcode) bt = 20;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.file) bt = 30;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.str) bt = 31;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.str) bt = 32;
+                    else if (rt.SpecialBaseType == CESEnum_SpecialBaseType.files) bt = 33;
 
                     // For an empty row, v and txt stay empty, so no value, link path or position
                     // is filled in.
@@ -109,7 +109,7 @@ namespace EsWeb.Controllers
                     //GPS属于坐标，要表达为一个经纬度Json对象
                     if (!newCase && locations != null && !string.IsNullOrWhiteSpace(v))
                     {
-                        if (rt.SpecialBaseType == CESEnum_SpecialBaseType.place || rt.SpecialBaseType == CESEnum_SpecialBaseType.location)
+                        if (rt.SpecialBaseType == CESEnum_SpecialBaseType.addr || rt.SpecialBaseType == CESEnum_SpecialBaseType.location)
                         {
                             // The value is taken as a location ID. A value that is not an integer
                             // throws here instead of leaving the position empty.
@@ -170,12 +170,12 @@ namespace EsWeb.Controllers
                 }
                 // This is a fallback when every rule above left the style empty. Here the fourth
                 // flag is hideLabel, while the calls above pass whether the field is editable.
-                if (ri.ShowType == Enum_MbInventoryItemAdvShowType.FldAndPart && string.IsNullOrEmpty(ri.InputStyle)) { ri.InputStyle = Util.GetItemSty(rt.SpecialBaseType, bt, ri.StdType, ri.StdId, hideLabel); }
+                if (ri.ShowType == Enum_MbInventoryItemAdvShowType.isField && string.IsNullOrEmpty(ri.InputStyle)) { ri.InputStyle = Util.GetItemSty(rt.SpecialBaseType, bt, ri.StdType, ri.StdId, hideLabel); }
 
                 ListSpec listSpec = null;
                 // List settings are loaded only for list-type entries with a list ID. The title
                 // field uses the field ID when it is positive, otherwise the system variable.
-                if (ri.StdType == CESEnum_StdType.list && ri.ListId != 0)
+                if (ri.StdType == CESEnum_StdType.stdList && ri.ListId != 0)
                 {
                     var rPInvLis = new MbInventoryListRepository(st, true);
                     var mno = rPInvLis.GetOne(ri.ListId);
@@ -194,11 +194,11 @@ namespace EsWeb.Controllers
                             // FilterUniqueValue and filterLikeValue items become filters, the
                             // latter matching on text. Every other use type becomes a description
                             // field.
-                            if (item.UseType == Enum_MbFldUseType.FilterUniqueValue)
+                            if (item.UseType == Enum_MbFldUseType.ListFilter)
                             {
                                 listSpec.filterFlds.Add(new FilterFld { FldId = item.FldId.ToString() });
                             }
-                            else if (item.UseType == Enum_MbFldUseType.filterLikeValue)
+                            else if (item.UseType == Enum_MbFldUseType.ListFilterText)
                             {
                                 listSpec.filterFlds.Add(new FilterFld { FldId = item.FldId.ToString(), UseText = true });
                             }
@@ -218,40 +218,40 @@ namespace EsWeb.Controllers
                     colSpan = ri.ColSpan,
                     dynamicHidden = false,
                     dynamicLayout = "",
-                    hidden = ri.Hidden == 1 ? true : ri.ShowType == Enum_MbInventoryItemAdvShowType.FldAndPart ? fuiProp.Hidden : false,
+                    hidden = ri.Hidden == 1 ? true : ri.ShowType == Enum_MbInventoryItemAdvShowType.isField ? fuiProp.Hidden : false,
                     hideLabel = ri.HideLabel == 1,
-                    id = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? ri.ItemId + "." + ri.ItemId : ri.RttId + "." + ri.RtfId,
+                    id = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? ri.ItemId + "." + ri.ItemId : ri.RttId + "." + ri.RtfId,
                     label = string.IsNullOrWhiteSpace(ri.Title) ? ri.fldAliasOrName : ri.Title,
-                    name = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? "" : rt.FldName,
+                    name = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? "" : rt.FldName,
                     mark = ri.HeadMark,
-                    options = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? new object() : GetOptions(fm, rt),
+                    options = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? new object() : GetOptions(fm, rt),
                     multi = fm.MbFormData.FormControlMulti(ri.RtfId),
                     multiChar = fm.MbFormData.FormControlMultiChar(ri.RtfId),
-                    stdId = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? 0 : ConvertHelper.ToInt32(Util.GetInputDsName(rt)),
+                    stdId = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? 0 : ConvertHelper.ToInt32(Util.GetInputDsName(rt)),
                     stdType = (int)ri.StdType,
-                    sty = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? "" : ri.InputStyle,
+                    sty = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? "" : ri.InputStyle,
                     typ = ri.ShowType,
                     v = v,
                     txt = txt,
                     position = position,
                     src = src,
                     readOnly = false,
-                    locked = ri.ShowType == Enum_MbInventoryItemAdvShowType.FldAndPart ? fuiProp.Locked : false,
-                    notNull = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart
+                    locked = ri.ShowType == Enum_MbInventoryItemAdvShowType.isField ? fuiProp.Locked : false,
+                    notNull = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField
                         ? 0
-                        : rt.Required && !(SrtFld.StdType == CESEnum_StdType.dateTime && SrtFld.FldStdList[0].AutoIdGen == CesEnum_AutoIdGen.Ok)
+                        : rt.Required && !(SrtFld.StdType == CESEnum_StdType.stdFormControl && SrtFld.FldStdList[0].AutoIdGen == CesEnum_AutoIdGen.Save)
                             ? 1
                             : 0,
-                    requiredPrompt = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? "" : rt.RequiredPrompt,
-                    fillPrompt = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? "" : rt.FillPrompt,
-                    ignoreChar = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? "" : rt.IgnoreChar,
-                    multiSel = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? 0 : (rt.MultiSelList ? 1 : 0),
+                    requiredPrompt = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? "" : rt.RequiredPrompt,
+                    fillPrompt = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? "" : rt.FillPrompt,
+                    ignoreChar = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? "" : rt.IgnoreChar,
+                    multiSel = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? 0 : (rt.MultiSelList ? 1 : 0),
                     chartId = ri.ChartId,
                     chart = chart,
-                    link = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart?"":dt.GetFldUiProp(rt.RtfId, idx).Link,
+                    link = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField?"":dt.GetFldUiProp(rt.RtfId, idx).Link,
                     scanmulti = string.IsNullOrWhiteSpace(ri.Attrs) ? false : ri.Attrs.Contains("scan-multi"),
                     scanprompt = string.IsNullOrWhiteSpace(ri.Attrs) ? false : ri.Attrs.Contains("scan-prompt"),
-                    auto=  ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? 0 : fuiProp.Trigger,
+                    auto=  ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? 0 : fuiProp.Trigger,
                     mia = hideLabel,
                     switchOpt = !string.IsNullOrEmpty(ri.SwitchOpt)
                         ? ConvertHelper.ToJsonObj<SwitchOpt>(ri.SwitchOpt)
@@ -259,15 +259,15 @@ namespace EsWeb.Controllers
                     taOpt = !string.IsNullOrEmpty(ri.TAOpt)
                         ? ConvertHelper.ToJsonObj<TAOpt>(ri.TAOpt)
                         : new TAOpt(1, 10),
-                    notNullCondSpec = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart || !(rt.Required && !string.IsNullOrWhiteSpace(SrtFld.NotNullCond.Cond))
+                    notNullCondSpec = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField || !(rt.Required && !string.IsNullOrWhiteSpace(SrtFld.NotNullCond.Cond))
                         ? 0
                         : 1,
                     onlyCamera = ri.OnlyCamera,
                     style = ri.Style,
-                    autoCompress = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? false : SrtFld.AutoCompress,
-                    sizeLimit = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? 0 : Util.GetFileSizeLimit(!string.IsNullOrEmpty(SrtFld.FileSizeLimit) ? SrtFld.FileSizeLimit : fm.AttLimit),
-                    fpb = ri.ShowType != Enum_MbInventoryItemAdvShowType.FldAndPart ? false : rt.UiProp.Fpb,
-                    dv = ri.ShowType == Enum_MbInventoryItemAdvShowType.FldAndPart && rt.UiProp.Dvt != 0 && rt.UiProp.Dvt != 3,
+                    autoCompress = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? false : SrtFld.AutoCompress,
+                    sizeLimit = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? 0 : Util.GetFileSizeLimit(!string.IsNullOrEmpty(SrtFld.FileSizeLimit) ? SrtFld.FileSizeLimit : fm.AttLimit),
+                    fpb = ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? false : rt.UiProp.Fpb,
+                    dv = ri.ShowType == Enum_MbInventoryItemAdvShowType.isField && rt.UiProp.Dvt != 0 && rt.UiProp.Dvt != 3,
                     swiper = !string.IsNullOrEmpty(ri.Attrs) ? Regex.Match(ri.Attrs, @"swiper:[^ ]*").Value : "",
                     listSpec = listSpec,
                     xlcss = xlcss

@@ -189,11 +189,11 @@ namespace EsWeb.Controllers
                         List<string> fieldWidthsInGrid = string.IsNullOrWhiteSpace(fis.Widths) ? new List<string>() : fis.Widths.Trim(new char[] { ',' }).Split(',').ToList();
                         List<string> totalFlds = string.IsNullOrWhiteSpace(fis.Totals) ? new List<string>() : fis.Totals.Trim(new char[] { ',' }).Split(',').ToList();
 
-                        if (tab.Style == CESEnum_TabStyle.Top_DetailHordeView)//视图模式是全列视图
+                        if (tab.Style == CESEnum_TabStyle.byCol)//视图模式是全列视图
                         {
                             detailItems = InitRangeItems(rng.Items, ft, tab, fm, triggers, chartRepo, newCase, 0, false, tableList, locs);//结果中有元素
                         }
-                        if (tab.Style != CESEnum_TabStyle.Top_DetailHordeView) //非全列详细式视图模式，没有详细编辑，但仍检查是否有嵌入图
+                        if (tab.Style != CESEnum_TabStyle.byCol) //非全列详细式视图模式，没有详细编辑，但仍检查是否有嵌入图
                         {
                             // This reads T_CaseFlds of every item without a null guard, whereas
                             // the filters above check it for null.
@@ -204,10 +204,10 @@ namespace EsWeb.Controllers
                             // Rows are listed unless this is a new case. For a new case they are
                             // listed only for the horizontal detail list style or when the table
                             // already has rows (MaxRn > 0).
-                            if (!newCase || (newCase && (tab.Style == CESEnum_TabStyle.Horizontal_DetailListView || ft.MaxRn > 0)))//新录案时，不管有多少条，都不列出详细记录
+                            if (!newCase || (newCase && (tab.Style == CESEnum_TabStyle.byRow || ft.MaxRn > 0)))//新录案时，不管有多少条，都不列出详细记录
                             {
                                 //横式表格下，如果是交叉表格，<div id="divGrid_c" style="clear: both;"></div> initGrid里会加巨多空格。清空后就没有事了
-                                if (newCase && tab.Style == CESEnum_TabStyle.Horizontal_DetailListView && rng.CrossMark == 2 && ft.CountCn > 0)
+                                if (newCase && tab.Style == CESEnum_TabStyle.byRow && rng.CrossMark == 2 && ft.CountCn > 0)
                                 {
                                     // For a new case with a horizontal cross table (CrossMark 2)
                                     // that has columns, blank every cell bound to a visible
@@ -304,7 +304,7 @@ namespace EsWeb.Controllers
                             recLayout = rng.RecLayout,
                             rttId = rng.Items.Where(r => r.RtfId > 0 && r.T_CaseFlds.Hide == 0).Select(r => r.T_CaseFlds.Rttid).FirstOrDefault(),
                             sty = (int)tab.Style,
-                            items = listItems.Count > 0 ? (object)listItems : tab.Style != CESEnum_TabStyle.Top_DetailHordeView ? (object)gridItems : detailItems,
+                            items = listItems.Count > 0 ? (object)listItems : tab.Style != CESEnum_TabStyle.byCol ? (object)gridItems : detailItems,
                             itemsInGrid = itemsInGrid,
                             itemsInList = listItemsInList,
                             emptyDetailItem = itemsInEmptyDetail,

@@ -139,7 +139,7 @@ namespace EsWeb.Controllers
             
             ESRtTableRepo rttRepo = new ESRtTableRepo();
             rttRepo.Connect(st);
-            ESRtTables tbl = rttRepo.GetAll_Local(fi.LinkId, DBHelper.CreateDba2Local(Util.localDbKey(st), ""), CESEnum_TabStyle.Undefine, false, false);
+            ESRtTables tbl = rttRepo.GetAll_Local(fi.LinkId, DBHelper.CreateDba2Local(Util.localDbKey(st), ""), CESEnum_TabStyle.unknown, false, false);
             if (tbl == null)
             {
                 return Api(rttRepo.ErrNumber, rttRepo.ErrDescription);
@@ -168,7 +168,7 @@ namespace EsWeb.Controllers
                 resizable = false,
                 pages = InitPages(range),
                 ranges = InitRanges(ranges, tbl, fm, triggerList, mbCharts),
-                _id = range.ScenarioType != Enum_ScenarioType.PrtFmt ? range.TId.ToString() : "_prt",
+                _id = range.ScenarioType != Enum_ScenarioType.PrintStyle ? range.TId.ToString() : "_prt",
                 showType = range.ShowType,
                 fmWatermarkingId = fm.MbFormProp.kk
             });
@@ -306,7 +306,7 @@ namespace EsWeb.Controllers
                 {
                     flds.Add(new
                     {
-                        baseType = fld.SpecialBaseType == CESEnum_SpecialBaseType.MemoByXNet ? (int)CESEnum_BaseType.Memo : (int)fld.BaseType, //特殊处理SyncMemo 为备注
+                        baseType = fld.SpecialBaseType == CESEnum_SpecialBaseType.str ? (int)CESEnum_BaseType.esBaseTypeNText : (int)fld.BaseType, //特殊处理SyncMemo 为备注
                         name = fld.FullName,
                         headMark = fld.HeadMark,
                         id = fld.Id,
@@ -449,7 +449,7 @@ namespace EsWeb.Controllers
                     foreach (var fld in table.Flds())
                     {
                         if (formValues.AllKeys.Contains("F" + fld.RtfId) &&
-                            fld.BaseType == CESEnum_BaseType.Photo)
+                            fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                         {
                             var newNo = Pubfunc.RandomNo();
                             string type = "";

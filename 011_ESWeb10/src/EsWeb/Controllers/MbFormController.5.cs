@@ -146,7 +146,7 @@ namespace EsWeb.Controllers
 					{
 						foreach (RtFld fld in t.Flds())
 						{
-							if (fld.SpecialBaseType != CESEnum_SpecialBaseType.PopupImage && fld.BaseType != CESEnum_BaseType.Pic)
+							if (fld.SpecialBaseType != CESEnum_SpecialBaseType.pic && fld.BaseType != CESEnum_BaseType.esBaseTypePic)
 							{
 								string k = "F" + fld.RtfId + "-" + i;
 								if (Request.Form.ContainsKey(k))
@@ -300,12 +300,12 @@ namespace EsWeb.Controllers
 			var hm = repo.GetOne(true);
 			string compressLimitStr = "";
 			var fileName = file.FileName;
-			var r = hm.CheckFileLimit((int)file.Length(), fld.BaseType != CESEnum_BaseType.File ? "pic" : "Link", fld.FileSizeLimit);
+			var r = hm.CheckFileLimit((int)file.Length(), fld.BaseType != CESEnum_BaseType.esBaseTypeLink ? "pic" : "Link", fld.FileSizeLimit);
 			if (r == false)
 			{
 				if (hm.ErrNumber == 55604 && fld.AutoCompress && Regex.IsMatch(file.FileName, "(bmp|jpg|jpeg|png|gif)$", RegexOptions.IgnoreCase))
 				{
-					compressLimitStr = fld.BaseType != CESEnum_BaseType.File || !string.IsNullOrEmpty(sizeLimit) ? sizeLimit : hm.AttLimit;
+					compressLimitStr = fld.BaseType != CESEnum_BaseType.esBaseTypeLink || !string.IsNullOrEmpty(sizeLimit) ? sizeLimit : hm.AttLimit;
 					fileSize = Util.GetFileSizeLimit(compressLimitStr);
 					msg = hm.ErrDescription;
 				}
@@ -349,8 +349,8 @@ namespace EsWeb.Controllers
 					}
 				}
 				catch { }
-				CESEnum_BaseType kind = CESEnum_BaseType.Text;
-				CESEnum_SpecialBaseType skind = CESEnum_SpecialBaseType.None;
+				CESEnum_BaseType kind = CESEnum_BaseType.esBaseTypeString;
+				CESEnum_SpecialBaseType skind = CESEnum_SpecialBaseType.num;
 				MbForm fm = MbFormHelper._GetCurrentFm(kk, HttpContext, Session);
 
 
@@ -400,16 +400,16 @@ namespace EsWeb.Controllers
 					}
 					fid = Pubfunc.RandomNo();
 					fname = file.FileName;
-					if (kind == CESEnum_BaseType.Pic)
+					if (kind == CESEnum_BaseType.esBaseTypePic)
 					{
 						filePath = fid + "_" + Path.GetFileName(file.FileName);
 					}
-					else if (kind == CESEnum_BaseType.File)
+					else if (kind == CESEnum_BaseType.esBaseTypeLink)
 					{
 						filePath = fid + "_" + Path.GetFileName(file.FileName);
 					}
 					//PopupImage
-					if (skind == CESEnum_SpecialBaseType.PopupImage)
+					if (skind == CESEnum_SpecialBaseType.pic)
 					{
 						var tmp = kk + "_" + rtfId + "_" + rowIndex;
 						filePath2 = WorkDir + Path.DirectorySeparatorChar + tmp + Path.DirectorySeparatorChar + Path.GetFileName(file.FileName);
@@ -443,7 +443,7 @@ namespace EsWeb.Controllers
 						return ret;
 					}
 					
-					if (kind == CESEnum_BaseType.Pic && funcInfo.WaterMarkingUseType > 0 && funcInfo.WaterMarkingUseRange.IndexOf("3") != -1 && funcInfo.ESWaterMarking != null)
+					if (kind == CESEnum_BaseType.esBaseTypePic && funcInfo.WaterMarkingUseType > 0 && funcInfo.WaterMarkingUseRange.IndexOf("3") != -1 && funcInfo.ESWaterMarking != null)
 					{
 						using (var imageMem = EsWeb.Utility.ExportUtil.GetMemoryStream(filePath2))
 						using (Bitmap bgImage = new Bitmap(imageMem))
@@ -473,11 +473,11 @@ namespace EsWeb.Controllers
                         var fInfo = new FileInfo(filePath2);
                         fInfo.LastWriteTime = lastModifiedTime;
                     }
-                    if (kind == CESEnum_BaseType.Pic)
+                    if (kind == CESEnum_BaseType.esBaseTypePic)
 					{
 						url = Util.MakeRelative(filePath2);
 					}
-					else if (kind == CESEnum_BaseType.File)
+					else if (kind == CESEnum_BaseType.esBaseTypeLink)
 					{
 						url = Path.GetFileName(file.FileName);
 					}

@@ -157,11 +157,11 @@ namespace EsWeb.Controllers
                     if (atchFld != null)
                     {
                         attachFlds.Add(new { id = atchFld.Id, name = atchFld.Name, baseType = atchFld.BaseType, specialBaseType=atchFld.SpecialBaseType });
-                        if (atchFld.BaseType == CESEnum_BaseType.PIC)
+                        if (atchFld.BaseType == CESEnum_BaseType.esBaseTypePic)
                         {
                             attachPicFlds.Add(col.ColumnName);
                         }
-                        if (atchFld.BaseType == CESEnum_BaseType.FILE)
+                        if (atchFld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                         {
                             attachFileFlds.Add(col.ColumnName);
                         }
@@ -169,11 +169,11 @@ namespace EsWeb.Controllers
                 }
                 else
                 {
-                    if (fld.BaseType == CESEnum_BaseType.PIC)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                     {
                         attachPicFlds.Add(col.ColumnName);
                     }
-                    if (fld.BaseType == CESEnum_BaseType.FILE)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                     {
                         attachFileFlds.Add(col.ColumnName);
                     }
@@ -193,7 +193,7 @@ namespace EsWeb.Controllers
             var fileRcs = new List<string>();
             var locPks = new List<string>();
             bool showLocation = false;
-            if (inventoryList.ShowType == Enum_MbInventoryShowType.MapMode && inventoryList.LocFldId > 0)
+            if (inventoryList.ShowType == Enum_MbInventoryShowType.Map && inventoryList.LocFldId > 0)
             {
                 showLocation = true;
             }
@@ -295,7 +295,7 @@ namespace EsWeb.Controllers
                 var mbScRepo = new MbScenarioRepository(this.st);
                 // The print scenario is looked up by the scenario's link id. When none exists, the
                 // current scenario is used, so printing still returns a form.
-                sce = mbScRepo.GetOne(sce.LinkId, Enum_ScenarioType.PrtScenario, 0);
+                sce = mbScRepo.GetOne(sce.LinkId, Enum_ScenarioType.PrintStyle, 0);
                 if (sce == null)
                 {
                     sce = curFm.MbScenarioObj;
@@ -319,7 +319,7 @@ namespace EsWeb.Controllers
             var ranges = rangeRepo.GetAll(sce.ScenarioId);
 
             // A print scenario gets the fixed tab key "_prt"; any other scenario uses its TId.
-            output.Add(new { ranges = InitRanges(ranges, rtTs, curFm, condTriggers, repo_chart), tabPageKey = (sce.ScenarioType == Enum_ScenarioType.PrtScenario) ? "_prt" : sce.TId.ToString(), showType = sce.ShowType, fmkey = curFm.MbFormProp.kk });
+            output.Add(new { ranges = InitRanges(ranges, rtTs, curFm, condTriggers, repo_chart), tabPageKey = (sce.ScenarioType == Enum_ScenarioType.PrintStyle) ? "_prt" : sce.TId.ToString(), showType = sce.ShowType, fmkey = curFm.MbFormProp.kk });
             showType = (int)sce.ShowType;
 
             return this.Api(new
@@ -420,7 +420,7 @@ namespace EsWeb.Controllers
                     }//if (sf.TreeId != 0)
 
                     // 代码下拉
-                    if (sf.BaseType != (int)CESEnum_BaseType.TEXT)
+                    if (sf.BaseType != (int)CESEnum_BaseType.esBaseTypeString)
                     {
                         // A non-text code field that shows its codes sends only its definition
                         // with no values. A code field shown by list name falls through to the
@@ -439,7 +439,7 @@ namespace EsWeb.Controllers
                     } 
                 }
 
-                if (fld.UseText || sf.BaseType == (int)CESEnum_BaseType.TEXT)
+                if (fld.UseText || sf.BaseType == (int)CESEnum_BaseType.esBaseTypeString)
                 {
                     IESRecordset rcd = null;
                     var ru = new cRuleAgent();
@@ -449,7 +449,7 @@ namespace EsWeb.Controllers
                     // column of distinct values.
                     slist.ClearListFld();
                     slist.AddListFld(sf);
-                    slist.GrpType = CESEnum_ListGrpType.Dtl;
+                    slist.GrpType = CESEnum_ListGrpType.GrpOther;
                     slist.Distinct = true;
                     slist.Ds.UseIsNull = true;
                     var spec = slist.GetSql(this.st);
@@ -585,7 +585,7 @@ namespace EsWeb.Controllers
                 }
                 if (!fld.UseText)
                 {
-                    if (rf.StdType == CESEnum_StdType.Tree)
+                    if (rf.StdType == CESEnum_StdType.stdTree)
                     {
                         var repo_tree = new ESStdTreeRepo();
                         repo_tree.Connect(this.st);
@@ -608,7 +608,7 @@ namespace EsWeb.Controllers
                         });
                         continue;
                     }
-                    if (rf.StdType == CESEnum_StdType.Dropdown)
+                    if (rf.StdType == CESEnum_StdType.stdDropdown)
                     {
                         var repo_dd = new ESStdDropdownRepo();
                         repo_dd.Connect(this.st);
@@ -640,7 +640,7 @@ namespace EsWeb.Controllers
                         continue;
                     }
 
-                    if (rf.StdType == CESEnum_StdType.List)
+                    if (rf.StdType == CESEnum_StdType.stdList)
                     {
                         // ListFill holds mappings of the form "source->target". Commas are put
                         // around it so "->" + fId + "," matches only the whole target id; for
@@ -688,7 +688,7 @@ namespace EsWeb.Controllers
 
                     // A non-text field without a tree, dropdown or mapped list sends only its
                     // definition.
-                    if (rf.BaseType != CESEnum_BaseType.TEXT)
+                    if (rf.BaseType != CESEnum_BaseType.esBaseTypeString)
                     {
                         data.Add(new
                         {
@@ -702,7 +702,7 @@ namespace EsWeb.Controllers
                 }
                 // Free text fields, or fields where the filter asks for text, get the distinct
                 // values of the column from its table, including null.
-                if (fld.UseText || rf.BaseType==CESEnum_BaseType.TEXT)
+                if (fld.UseText || rf.BaseType==CESEnum_BaseType.esBaseTypeString)
                 {
                     var ru = new cRuleQry();
                     ru.Dts = rf.DtName;
@@ -778,7 +778,7 @@ namespace EsWeb.Controllers
 
                 // FLOW fields are treated like text and always get a value list, even when UseText
                 // is off.
-                if (f.BaseType != CESEnum_BaseType.TEXT && !fld.UseText && f.BaseType != CESEnum_BaseType.FLOW)
+                if (f.BaseType != CESEnum_BaseType.esBaseTypeString && !fld.UseText && f.BaseType != CESEnum_BaseType.esBaseTypeNText)
                 {
                     data.Add(new
                     {

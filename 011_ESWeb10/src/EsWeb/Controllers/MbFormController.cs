@@ -220,7 +220,7 @@ namespace EsWeb.Controllers
                     if (fInfo.LinkUserId != 0)
                         loginUser = uRepo.GetOne(fInfo.LinkUserId);
                     else
-                        loginUser = uRepo.GetOne("WxUser", CESEnum_KeyName.LoginName);
+                        loginUser = uRepo.GetOne("WxUser", CESEnum_KeyName.esbylogin);
 
                     if (loginUser != null)
                     {
@@ -244,13 +244,13 @@ namespace EsWeb.Controllers
             {
                 //启用了
                 bool greenWay = false;
-                CESEnum_LoginErrResult errRes = CESEnum_LoginErrResult.none;
+                CESEnum_LoginErrResult errRes = CESEnum_LoginErrResult.kLoginNoError;
                 if (!LoginFromMobile(ref jwtToken, ref loginUser,
                     StateManager.ServerInfo.Host, StateManager.ServerInfo.Port, db, item.Item2, "", ref greenWay,
-                    ref errRes, CESEnum_LoginType.OuterLink, 2, 0, "", ""))
+                    ref errRes, CESEnum_LoginType.logESWeb, 2, 0, "", ""))
                 {
                     isOuterLinks.Remove(db + "_" + rtId);
-                    if (errRes == CESEnum_LoginErrResult.loginUnderMultiPlatform)
+                    if (errRes == CESEnum_LoginErrResult.kLoginError)
                     {
                         throw new System.Exception(string.Format(Util.GetString(mRm, "R84676", "{0} 设置了不能多点同时登录，请重新选择用户，或者更改用户属性。"), item.Item2));
                     }
@@ -333,7 +333,7 @@ namespace EsWeb.Controllers
                 }
             }
             cUserTmpAcl userTmp = null;
-            if (st.loginInfo.loginType == CESEnum_LoginType.ioaapp)
+            if (st.loginInfo.loginType == CESEnum_LoginType.logIESWeb)
             {
                 if (!HasAuthByWxMpMenu(rtId))
                 {
@@ -447,7 +447,7 @@ namespace EsWeb.Controllers
             //规则列表
             ESRtTableRepo rep3 = new ESRtTableRepo();
             rep3.Connect(st, "", "");
-            ESRtTables esRtTables = rep3.GetAll_Local(mbFuncInfo.LinkId, DBHelper.CreateDba2Local(Util.localDbKey(st), ""), CESEnum_TabStyle.Vertical, false, false, false);
+            ESRtTables esRtTables = rep3.GetAll_Local(mbFuncInfo.LinkId, DBHelper.CreateDba2Local(Util.localDbKey(st), ""), CESEnum_TabStyle.byCol, false, false, false);
             if (esRtTables == null)
             {
                 return Api(rep3.ErrNumber, rep3.ErrDescription);
@@ -479,7 +479,7 @@ namespace EsWeb.Controllers
                 textOnly = false,
                 pages = InitPages(scena),
                 rts = InitRanges(scenaRangeList, esRtTables, fm, triggers, chartRepo, true),
-                title = scena.ScenarioType != Enum_ScenarioType.SimplePrint ? scena.TId.ToString() : "_prt",
+                title = scena.ScenarioType != Enum_ScenarioType.PrintStyle ? scena.TId.ToString() : "_prt",
                 showType = scena.ShowType,
                 kk = fm.MbFormProp.kk
             });
@@ -546,7 +546,7 @@ namespace EsWeb.Controllers
 
             if (scena.PageList == null || scena.PageList.Count == 0)
             {
-                if (scena.ShowType == Enum_ScenarioShowType.CardLike)
+                if (scena.ShowType == Enum_ScenarioShowType.tab)
                 {
                     p.Add(new Page { title = "simple", parts = scena.RangeList.Select(r => r.Id.ToString()).ToList() });
                 }

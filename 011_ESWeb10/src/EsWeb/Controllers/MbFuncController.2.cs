@@ -100,20 +100,20 @@ namespace EsWeb.Controllers
           // added here with ScenarioId 0, so the scenario loop builds it from the default ranges.
           if (scenarios.Where(i => i.ScenarioType == Enum_ScenarioType.Default).FirstOrDefault() == null)
           {
-              scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.Default, ShowType = Enum_ScenarioShowType.List });
+              scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.Default, ShowType = Enum_ScenarioShowType.normal });
           }
-          if (scenarios.Where(i => i.ScenarioType == Enum_ScenarioType.Filling).FirstOrDefault() == null)
+          if (scenarios.Where(i => i.ScenarioType == Enum_ScenarioType.FillRc).FirstOrDefault() == null)
           {
-              scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.Filling, ShowType = Enum_ScenarioShowType.List });
+              scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.FillRc, ShowType = Enum_ScenarioShowType.normal });
           }
-          if (scenarios.Where(i => i.ScenarioType == Enum_ScenarioType.Printing).FirstOrDefault() == null)
+          if (scenarios.Where(i => i.ScenarioType == Enum_ScenarioType.PrintStyle).FirstOrDefault() == null)
           {
-              scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.Printing, ShowType = Enum_ScenarioShowType.List });
+              scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.PrintStyle, ShowType = Enum_ScenarioShowType.normal });
           }
           // The View scenario is always appended, even when one was loaded. It is never added to
           // the returned layouts; it becomes the "filling" layout that is sent as fillStyleUrl and
           // is cloned for workflow tasks.
-          scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.View, ShowType = Enum_ScenarioShowType.List });
+          scenarios.Add(new MbScenario() { ScenarioId = 0, TId = 0, ScenarioType = Enum_ScenarioType.Readonly, ShowType = Enum_ScenarioShowType.normal });
           var optionStdValCache = new Dictionary<int, ArrayList>();
           var xyCache = new Dictionary<int, bool>();
           ESStdFormControls stdControls = new ESStdFormControls();
@@ -129,7 +129,7 @@ namespace EsWeb.Controllers
                   if (!optionStdValCache.ContainsKey(rtFld.StdId))
                   {
 
-                      if (rtFld.StdType == CESEnum_StdType.Dropdown)
+                      if (rtFld.StdType == CESEnum_StdType.stdDropdown)
                       {//处理下拉菜单的情况
                           optionStdValCache.Add(rtFld.StdId, EsWeb.Models.EsWebCore.GetDropdown(thisConn, rtFld.StdId));
                       }
@@ -149,12 +149,12 @@ namespace EsWeb.Controllers
                   }
                   // xyCache is keyed by field id, and Add throws on a duplicate key. This assumes
                   // field ids are unique across all tables in rtts.
-                  if (rtFld.StdType == CESEnum_StdType.X)
+                  if (rtFld.StdType == CESEnum_StdType.unknown)
                   {
                       // This reads stdControls directly, so it expects the control to have been
                       // loaded by the non-dropdown branch. That branch runs only the first time
                       // the StdId is seen and only when StdType is not Dropdown.
-                      xyCache.Add(rtFld.Id,stdControls.ItemById(rtFld.StdId).ControlType == CESEnum_StdFormControlType.XRelation);
+                      xyCache.Add(rtFld.Id,stdControls.ItemById(rtFld.StdId).ControlType == CESEnum_StdFormControlType.Checkbox);
                   }
               }
           }
@@ -174,11 +174,11 @@ namespace EsWeb.Controllers
               // The wftid suffix depends on the scenario type. Printing gets "_prt", Filling gets
               // "_fill", Default gets "_read" and View gets an empty string. Any other type keeps
               // its TId as text.
-              if (scena.ScenarioType == Enum_ScenarioType.Printing)
+              if (scena.ScenarioType == Enum_ScenarioType.PrintStyle)
               {
                   idF = "_prt";
               }
-              else if (scena.ScenarioType == Enum_ScenarioType.Filling)
+              else if (scena.ScenarioType == Enum_ScenarioType.FillRc)
               {
                   idF = "_fill";
               }
@@ -186,7 +186,7 @@ namespace EsWeb.Controllers
               {
                   idF = "_read";
               }
-              else if (scena.ScenarioType == Enum_ScenarioType.View)
+              else if (scena.ScenarioType == Enum_ScenarioType.Readonly)
               {
                   idF = "";
               }
@@ -232,7 +232,7 @@ namespace EsWeb.Controllers
                   // same Part instances, and MakeDefaultMbRanges runs at most once.
                   headerPart = parts;//作为剩下的接续。
               }
-              if (scena.ScenarioType != Enum_ScenarioType.View)
+              if (scena.ScenarioType != Enum_ScenarioType.Readonly)
               {
                   layouts.Add(ly);
               }
@@ -347,7 +347,7 @@ namespace EsWeb.Controllers
           };
           foreach (var inventoryItem in oList.Items)
           {
-              if (inventoryItem.UseType == Enum_MbFldUseType.Title)
+              if (inventoryItem.UseType == Enum_MbFldUseType.Default)
               {
                   // Title items that refer to a system variable keep their "sysVar." text. All
                   // other title items are sent as their field id.
@@ -360,14 +360,14 @@ namespace EsWeb.Controllers
                       listSpec.descFlds.Add((inventoryItem.FldId).ToString());
                   }
               }
-              else if (inventoryItem.UseType == Enum_MbFldUseType.Query)
+              else if (inventoryItem.UseType == Enum_MbFldUseType.ListFilter)
               {
                   listSpec.filterFlds.Add(new FilterFld()
                   {
                       FldId = inventoryItem.FldId + ""
                   });
               }
-              else if (inventoryItem.UseType == Enum_MbFldUseType.QueryWithText)
+              else if (inventoryItem.UseType == Enum_MbFldUseType.ListFilterText)
               {
                   listSpec.filterFlds.Add(new FilterFld()
                   {
@@ -375,7 +375,7 @@ namespace EsWeb.Controllers
                       UseText = true
                   });
               }
-              else if (inventoryItem.UseType == Enum_MbFldUseType.ReferStatistics)
+              else if (inventoryItem.UseType == Enum_MbFldUseType.Total)
               {
                   listSpec.totalFlds.Add(inventoryItem.FldId+"");
               }
@@ -383,11 +383,11 @@ namespace EsWeb.Controllers
           foreach (var inventoryAdvItem in oList.ItemAdvs)
           {
               var id = "";
-              if (inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.FromItem)
+              if (inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.isField)
               {
                   id = inventoryAdvItem.TabId + "." + inventoryAdvItem.FldId;
               }
-              else if (inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.Distance || inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.GCScan || inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.ESScan)
+              else if (inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.isSplitLine || inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.isSysVar || inventoryAdvItem.ShowType == Enum_MbInventoryItemAdvShowType.isSysVar)
               {
                   // Item types with no field get the synthetic id "typ-<type>.<ordnum>". For
                   // example, a Distance item with OrdNum 3 gives "typ-<int value of Distance>.3".
@@ -412,7 +412,7 @@ namespace EsWeb.Controllers
 
           var repoTmp = new cTmpRepo();
           repoTmp.Connect(st, "", "");
-          var oTmp = repoTmp.GetOne(funcInfo.LinkId, CESEnum_KeyName.RtFill, false, false);
+          var oTmp = repoTmp.GetOne(funcInfo.LinkId, CESEnum_KeyName.esByRt, false, false);
           if (oTmp == null)
           {
               EchoError(repoTmp);
@@ -444,7 +444,7 @@ namespace EsWeb.Controllers
           repoM.Connect(thisConn.m_stateForEsCore3, "", "");
           // Records the form in the user's recent functions list, passing 10 as the limit
           // argument.
-          repoM.SaveURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.RFunc, cusTId, 10);
+          repoM.SaveURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.eRecTmpOpen, cusTId, 10);
 
           return Api(new
           {
@@ -490,7 +490,7 @@ namespace EsWeb.Controllers
           if (scena.PageList == null || scena.PageList.Count == 0)
           {
               ly.pages = new List<Layout.Page>();
-              if (scena.ShowType == Enum_ScenarioShowType.List)
+              if (scena.ShowType == Enum_ScenarioShowType.normal)
               {
                   ly.pages.Add(new Layout.Page()
                   {

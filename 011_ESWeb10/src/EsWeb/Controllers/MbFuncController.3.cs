@@ -63,7 +63,7 @@ namespace EsWeb.Controllers
                 textAreaJson = "";
                 tabId = 0;
                 // Print layouts get no triggers, so their DynamicLayout is always empty.
-                if (scena.ScenarioType != Enum_ScenarioType.Print)
+                if (scena.ScenarioType != Enum_ScenarioType.PrintStyle)
                 {
                     // Workflow views take triggers with a blank or 0 scenarioType; every other
                     // non-print view takes only those marked 1.
@@ -81,7 +81,7 @@ namespace EsWeb.Controllers
                 }
            
 
-                if (p.typ == Enum_MbInventoryItemAdvShowType.Chart)
+                if (p.typ == Enum_MbInventoryItemAdvShowType.isChart)
                 {
                     // A chart is never updated in place: any existing row is deleted and the chart
                     // is saved as new, so ChartId changes on every save.
@@ -94,7 +94,7 @@ namespace EsWeb.Controllers
                     p.chart.ChartId = 0;
                     chartRepo.Save(p.chart);
                 }
-                else if (p.typ == Enum_MbInventoryItemAdvShowType.Item)
+                else if (p.typ == Enum_MbInventoryItemAdvShowType.isField)
                 {
                     tabId = ConvertHelper.ToInt32(p.id.Split('.')[0]);
                     if (p.sty == "switch")
@@ -141,7 +141,7 @@ namespace EsWeb.Controllers
                         int descFldId = GetInventoryFld(fldName);
                         list.Items.Add(new MbInventoryItem()
                         {
-                            UseType = Enum_MbFldUseType.NoFilter,
+                            UseType = Enum_MbFldUseType.Default,
                             ListId = list.ListId,
                             FldId = descFldId > 0 ? descFldId : 0
                         });
@@ -151,7 +151,7 @@ namespace EsWeb.Controllers
                         int filterFldId = GetInventoryFld(filterFld.FldId);
                         list.Items.Add(new MbInventoryItem()
                         {
-                            UseType = filterFld.UseText == false ? Enum_MbFldUseType.Equal : Enum_MbFldUseType.Like,
+                            UseType = filterFld.UseText == false ? Enum_MbFldUseType.Default : Enum_MbFldUseType.ListFilterText,
                             ListId = list.ListId,
                             FldId = filterFldId > 0 ? filterFldId : 0 
                         });
@@ -164,16 +164,16 @@ namespace EsWeb.Controllers
                 items.Add(new MbRangeItem()
                 {
                     RangeId =rangeId,
-                    RtfId = p.typ==Enum_MbInventoryItemAdvShowType.Item?ConvertHelper.ToInt32(p.id.Split('.')[1]):0,
+                    RtfId = p.typ==Enum_MbInventoryItemAdvShowType.isField?ConvertHelper.ToInt32(p.id.Split('.')[1]):0,
                     ColSpan = p.colSpan,
                     DynamicLayout = triggers.Count==0?"":ConvertHelper.ToJson(triggers),
                     FldOrder = fldOrder++,
                     Hidden = p.hidden?1:0,
                     HideLabel = p.hideLabel?1:0,
                     ShowType = p.typ,
-                    Title =p.typ==Enum_MbInventoryItemAdvShowType.Item && (string.IsNullOrEmpty(p.fldAliasOrName) || p.label==p.fldAliasOrName)?"":p.label,
+                    Title =p.typ==Enum_MbInventoryItemAdvShowType.isField && (string.IsNullOrEmpty(p.fldAliasOrName) || p.label==p.fldAliasOrName)?"":p.label,
                     InputStyle = p.sty,
-                    ChartId = p.typ == Enum_MbInventoryItemAdvShowType.Chart ? p.chart.ChartId : 0,
+                    ChartId = p.typ == Enum_MbInventoryItemAdvShowType.isChart ? p.chart.ChartId : 0,
                     Style = p.style,
                     Attrs = p.attrs,
                     SwitchOpt = strSwitchJson,
@@ -219,7 +219,7 @@ namespace EsWeb.Controllers
             range.TabId = tabId > 0 ? tabId : part.tabId;
             // Compares against the tabId of the last item seen, since tabId is reset per item; a
             // range whose last item is a chart or list gets 0 here.
-            range.ShowType = mbFuncLinkId == tabId.ToString() ? Enum_RangeShowType.Full : Enum_RangeShowType.Self;
+            range.ShowType = mbFuncLinkId == tabId.ToString() ? Enum_RangeShowType.MainTabFldExpanded : Enum_RangeShowType.MainTabFlds;
             range.ListTitleFldId = Pubfunc.IsInt(part.listTitleFld) ? ConvertHelper.ToInt32(part.listTitleFld):0;
             range.ListId = 0;
             range.RangeTitle = part.name;
@@ -299,18 +299,18 @@ namespace EsWeb.Controllers
                 // positive integer is a workflow step id, and anything else is skipped.
                 if (layout.wftid == "_read")
                 {
-                    scenaToDel = oldScenarios.FirstOrDefault(e => e.ScenarioType == Enum_ScenarioType.Read);
-                    scenaType = Enum_ScenarioType.Read;
+                    scenaToDel = oldScenarios.FirstOrDefault(e => e.ScenarioType == Enum_ScenarioType.Readonly);
+                    scenaType = Enum_ScenarioType.Readonly;
                 }
                 else if (layout.wftid == "_fill")
                 {
-                    scenaToDel = oldScenarios.FirstOrDefault(e => e.ScenarioType == Enum_ScenarioType.Fill);
-                    scenaType = Enum_ScenarioType.Fill;
+                    scenaToDel = oldScenarios.FirstOrDefault(e => e.ScenarioType == Enum_ScenarioType.FillRc);
+                    scenaType = Enum_ScenarioType.FillRc;
                 }
                 else if (layout.wftid == "_prt")
                 {
-                    scenaToDel = oldScenarios.FirstOrDefault(e => e.ScenarioType == Enum_ScenarioType.Print);
-                    scenaType = Enum_ScenarioType.Print;
+                    scenaToDel = oldScenarios.FirstOrDefault(e => e.ScenarioType == Enum_ScenarioType.PrintStyle);
+                    scenaType = Enum_ScenarioType.PrintStyle;
                 }
                 else if (Pubfunc.IsInt(layout.wftid) && ConvertHelper.ToInt32(layout.wftid) > 0)
                 {
@@ -404,7 +404,7 @@ namespace EsWeb.Controllers
                 int index = 1;
                 // Reserves one block of ids, one per part, so ranges get consecutive ids starting
                 // at partId.
-                int partId = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.mbrange, layout.parts.Count);
+                int partId = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.SysIdMbRangeId, layout.parts.Count);
                 MbChartRepository chartRepo = new MbChartRepository(st);
                 chartRepo.JoinTrans(funcInfoRepo);
                 foreach (var part in layout.parts)
@@ -468,13 +468,13 @@ namespace EsWeb.Controllers
             switch (wftId)
             {
                 case "_fill":
-                    type = Enum_ScenarioType.Fill;
+                    type = Enum_ScenarioType.FillRc;
                     break;
                 case "_read":
-                    type = Enum_ScenarioType.Read;
+                    type = Enum_ScenarioType.Readonly;
                     break;
                 case "_prt":
-                    type = Enum_ScenarioType.Print;
+                    type = Enum_ScenarioType.PrintStyle;
                     break;
                 // Any wftId other than the three named views is read as a workflow step id; a
                 // non-numeric value becomes tid 0.

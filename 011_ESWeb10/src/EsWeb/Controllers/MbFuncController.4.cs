@@ -51,7 +51,7 @@ namespace EsWeb.Controllers {
 			int scenarioShowType = 0;
 			foreach (var senario in senarios) {
 				if (senario.ScenarioId == 0) {
-					senario.ShowType = Enum_ScenarioShowType.GridWithChart;
+					senario.ShowType = Enum_ScenarioShowType.normal;
 				}
 				// The placeholder has no ranges, so it always falls through to the default parts
 				// built from the query fields.
@@ -102,7 +102,7 @@ namespace EsWeb.Controllers {
 					tabs = new List<object>(),
 					useTab = false,
 					parts,
-					ds = senario.ScenarioType != Enum_ScenarioType.list ? senario.TId.ToString() : "_prt",
+					ds = senario.ScenarioType != Enum_ScenarioType.Readonly ? senario.TId.ToString() : "_prt",
 					type = (int)senario.ShowType
 				});
 				// The top-level type ends up as the show type of the last scenario.
@@ -173,11 +173,11 @@ namespace EsWeb.Controllers {
 			};
 
 			foreach (var item in list.Items) {
-				if (item.UseType == Enum_MbFldUseType.SingleSelect) {
+				if (item.UseType == Enum_MbFldUseType.ListFilter) {
 					listSpec.filterFlds.Add(new FilterFld { FldId = item.FldId.ToString() });
-				} else if (item.UseType == Enum_MbFldUseType.Search) {
+				} else if (item.UseType == Enum_MbFldUseType.ListFilter) {
 					listSpec.filterFlds.Add(new FilterFld { FldId = item.FldId.ToString(), UseText = true });
-				} else if (item.UseType == Enum_MbFldUseType.Count) {
+				} else if (item.UseType == Enum_MbFldUseType.Total) {
 					listSpec.totalFlds.Add(item.FldId.ToString());
 				} else {
 					listSpec.descFlds.Add(item.FldId.ToString());
@@ -211,7 +211,7 @@ namespace EsWeb.Controllers {
 			var esm = new cESM();
 			esm.Connect(this.thisConn.m_stateForEsCore3);
 			// Records this query as recently used by the current user.
-			esm.SaveURecent(this.thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.UsedQry, qryId);
+			esm.SaveURecent(this.thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.eRecQryOpen, qryId);
 			return Api(new {
 				flds = new List<string>(),
 				descs = new List<string>(),
@@ -272,7 +272,7 @@ namespace EsWeb.Controllers {
 			var layout = layoutData.layouts[0];
 			// Reuses the existing qry scenario if there is one. Otherwise a new one is created,
 			// and Save is expected to assign its ScenarioId before ranges refer to it.
-			var scenario = scenarios.FirstOrDefault(n => n.ScenarioType == Enum_ScenarioType.qry) ?? new MbScenario { ScenarioType = Enum_ScenarioType.qry, TId = 0, RangeList = new List<MbRange>() };
+			var scenario = scenarios.FirstOrDefault(n => n.ScenarioType == Enum_ScenarioType.Readonly) ?? new MbScenario { ScenarioType = Enum_ScenarioType.Readonly, TId = 0, RangeList = new List<MbRange>() };
 			scenario.FuncId = func.FuncId;
 			scenario.ShowType = (Enum_ScenarioShowType)layout.ShowType;
 			scenario.State = 1;
@@ -284,14 +284,14 @@ namespace EsWeb.Controllers {
 			int rangeOrder = 1;
 			// Reserves one consecutive id per part. The first part gets belongLocId, and each
 			// later part gets the next value. A range and its items share that same id.
-			int belongLocId = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.RangeId, layoutData.layouts[0].parts.Count);
+			int belongLocId = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.SysIdMbRangeId, layoutData.layouts[0].parts.Count);
 			foreach (var item in layout.parts) {
 				var range = new MbRange();
 				int order = 1;
 				var items = new List<MbRangeItem>();
 				int tabId = 0;
 				foreach (var itm in item.items) {
-					if (itm.typ == Enum_MbInventoryItemAdvShowType.label) {
+					if (itm.typ == Enum_MbInventoryItemAdvShowType.isTextTile) {
 						// A label item's id has the form "tabId.fldId". For "12.34", tabId becomes
 						// 12 and RtfId becomes 34. The range takes the tabId of the last label
 						// item it contains, or 0 if it has none.
@@ -299,7 +299,7 @@ namespace EsWeb.Controllers {
 					}
 					items.Add(new MbRangeItem {
 						RangeId = belongLocId,
-						RtfId = itm.typ == Enum_MbInventoryItemAdvShowType.label ? ConvertHelper.ToInt32(itm.id.Split(new char[] { '.' })[1]) : 0,
+						RtfId = itm.typ == Enum_MbInventoryItemAdvShowType.isTextTile ? ConvertHelper.ToInt32(itm.id.Split(new char[] { '.' })[1]) : 0,
 						ColSpan = itm.colSpan,
 						DynamicLayout = "",
 						FldOrder = order,
@@ -308,7 +308,7 @@ namespace EsWeb.Controllers {
 						ShowType = itm.typ,
 						Title = itm.label,
 						InputStyle = itm.sty,
-						ChartId = itm.typ == Enum_MbInventoryItemAdvShowType.chart ? itm.chart.ChartId : 0,
+						ChartId = itm.typ == Enum_MbInventoryItemAdvShowType.isChart ? itm.chart.ChartId : 0,
 						Style = itm.style
 					});
 					++order;
@@ -339,7 +339,7 @@ namespace EsWeb.Controllers {
 				range.TabId = item.tabId;
 				// A range whose label table is the query itself is shown as the query; any other
 				// table is shown as a grid.
-				range.ShowType = func.LinkId == tabId.ToString() ? Enum_RangeShowType.qry : Enum_RangeShowType.grid;
+				range.ShowType = func.LinkId == tabId.ToString() ? Enum_RangeShowType.DetailTabShowFlds : Enum_RangeShowType.DetailTabShowList;
 				range.ListTitleFldId = ConvertHelper.ToInt32(item.listTitleFld);
 				range.RangeId = belongLocId;
 				range.ListId = 0;
@@ -408,7 +408,7 @@ namespace EsWeb.Controllers {
 				}
 				tmpProp.waterMarking.WaterMarking.ImagePath = imgServerPath;
 				tmpProp.waterMarking.RtId = func.LinkId;
-				tmpProp.waterMarking.UseFor = CESEnum_WaterMarkingUseFor.RoleTab;
+				tmpProp.waterMarking.UseFor = CESEnum_WaterMarkingUseFor.App;
 			}
 			func.WaterMarkingUseRange = tmpProp.waterMarkingUseRange;
 			func.WaterMarkingUseType = (CESEnum_WaterMarkingUseType)tmpProp.waterMarkingUseType;

@@ -205,7 +205,7 @@ namespace EsWeb.Controllers
             ESRtField rtf = null, string wftid = "_fill")
         {
             var id = ri.ItemId + "." + ri.ItemId;
-            if (ri.ShowType == Enum_MbInventoryItemAdvShowType.Advance_Normal)
+            if (ri.ShowType == Enum_MbInventoryItemAdvShowType.isField)
             {
                 // A nonzero tabId overrides the item's own table id in the field key.
                 if (tabId == 0)
@@ -213,7 +213,7 @@ namespace EsWeb.Controllers
                 else
                     id = tabId + "." + ri.RtfId;
             }
-            else if (ri.ShowType == Enum_MbInventoryItemAdvShowType.Advance_Image || ri.ShowType == Enum_MbInventoryItemAdvShowType.Advance_File)
+            else if (ri.ShowType == Enum_MbInventoryItemAdvShowType.isField || ri.ShowType == Enum_MbInventoryItemAdvShowType.isField)
             {
                 id = "typ-" + (int)ri.ShowType + "." + ri.ItemId;
             }
@@ -221,7 +221,7 @@ namespace EsWeb.Controllers
             var sty = "";
             var stdId = 0;
             var lbl = "";
-            if (ri.ShowType == Enum_MbInventoryItemAdvShowType.Advance_Normal)
+            if (ri.ShowType == Enum_MbInventoryItemAdvShowType.isField)
             {
                 // Base type, style, label and standard id are derived from the field only for
                 // normal items; other types keep their stored base type and empty style.
@@ -250,7 +250,7 @@ namespace EsWeb.Controllers
             ListSpec listSpec = null;
             // A linked list item puts "Show" fields in the filter list, "Hide" fields in the
             // filter list with text, and all other fields in the description fields.
-            if (ri.StdType == CESEnum_StdType.LinkList && ri.ListId != 0)
+            if (ri.StdType == CESEnum_StdType.stdList && ri.ListId != 0)
             {
                 MbInventoryListRepository mbInventoryListRepository = new MbInventoryListRepository(st, true);
                 var mbInventoryList = mbInventoryListRepository.GetOne(ri.ListId, null);
@@ -264,11 +264,11 @@ namespace EsWeb.Controllers
                     };
                     foreach (var item in mbInventoryList.Items)
                     {
-                        if (item.UseType == Enum_MbFldUseType.Show)
+                        if (item.UseType == Enum_MbFldUseType.Default)
                         {
                             listSpec.filterFlds.Add(new FilterFld() { FldId = item.FldId.ToString() });
                         }
-                        else if (item.UseType == Enum_MbFldUseType.Hide)
+                        else if (item.UseType == Enum_MbFldUseType.Default)
                         {
                             listSpec.filterFlds.Add(new FilterFld() { FldId = item.FldId.ToString(), UseText = true }); ;
                         }
@@ -449,7 +449,7 @@ namespace EsWeb.Controllers
                     foreach (var ri in mbrng.Items)
                     {
                         var rtf = ri.RtfId <= 0 ? null : oESRtTables.FindFld(ri.RtfId);
-                        if (ri.ShowType != Enum_MbInventoryItemAdvShowType.Advance_Normal || rtf != null)
+                        if (ri.ShowType != Enum_MbInventoryItemAdvShowType.isField || rtf != null)
                         {
                             items.Add(MbRangItem2PartItem(ri, stdOps, stdCheckType,
                                 triggers, 0, rtf, wftid));

@@ -159,8 +159,8 @@ namespace EsWeb.Controllers
         public ApiResult GetFuncs()
         {
             var ar = new CESEnum_objType[]{
-                CESEnum_objType.rtTable ,
-                CESEnum_objType.QUERY_TYPE_QUERY  };
+                CESEnum_objType.objRt ,
+                CESEnum_objType.objQry  };
             var arType = string.Join(",", ar.Select(n => ((int)n).ToString()));
             var userId = st.loginInfo.userId;
             // Users in the design-all list get userId 0, which the filter and the func-info match
@@ -205,7 +205,7 @@ namespace EsWeb.Controllers
             var ifMakeWebDic = tmpRepo.GetIfMakeWeb();
 
             //表单
-            foreach (var bo in boCol.Where(b => b.ObjType != CESEnum_objType.QUERY_TYPE_QUERY || (b.ObjType == CESEnum_objType.QUERY_TYPE_QUERY && ifMakeWebDic.ContainsKey(b.RtId) && ifMakeWebDic[b.RtId])).ToList())
+            foreach (var bo in boCol.Where(b => b.ObjType != CESEnum_objType.objQry || (b.ObjType == CESEnum_objType.objQry && ifMakeWebDic.ContainsKey(b.RtId) && ifMakeWebDic[b.RtId])).ToList())
             {
                 // Entries with LinkType 3 never match a form or query. A saved entry applies if it
                 // is shared (LinkUserId 0) or belongs to this user.
@@ -218,7 +218,7 @@ namespace EsWeb.Controllers
                 if (funcInfo == null)
                 {
                     var iconProp = ConvertHelper.ToJson(new IconColorProp { useThemeColor = true });
-                    if (string.IsNullOrWhiteSpace(bo.LogoPath) && bo.ObjType == CESEnum_objType.QUERY_TYPE_QUERY)
+                    if (string.IsNullOrWhiteSpace(bo.LogoPath) && bo.ObjType == CESEnum_objType.objQry)
                     {
                         var iColorProp = new IconProp
                         {
@@ -239,7 +239,7 @@ namespace EsWeb.Controllers
                         ClassName = bo.ClassName,
                         Path = bo.ClassPath,
                         Enable = false,
-                        LinkType = bo.ObjType == CESEnum_objType.QUERY_TYPE_QUERY ? 1 : 0,
+                        LinkType = bo.ObjType == CESEnum_objType.objQry ? 1 : 0,
                         Icon = bo.LogoPath,
                         IconProp = iconProp,
                         LinkName = bo.Name
@@ -320,7 +320,7 @@ namespace EsWeb.Controllers
             esm.Connect(this.thisConn.m_stateForEsCore3);
             // The recent list is a comma-separated list of ids, matched against LinkId. Unknown
             // ids are skipped.
-            var useRecent = esm.GetURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.recentFunction);
+            var useRecent = esm.GetURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.eRecTmpOpen);
             if (!string.IsNullOrEmpty(useRecent))
             {
                 var index = 0;

@@ -32,10 +32,10 @@ namespace EsWeb.Controllers
                 repo.Connect(conn, "", "");
                 string code = "";
                 bool bSentEmail = false;
-                ESUser user = repo.GetOne(mobilePhone, CESEnum_UserFilterType.LTMobilePhone);
+                ESUser user = repo.GetOne(mobilePhone, CESEnum_UserFilterType.mobilePhone);
                 if (user == null)
                 {
-                    return Api(new { errType = CESEnum_LoginErrResult.UserNExist });
+                    return Api(new { errType = CESEnum_LoginErrResult.kLoginUserNotExists });
                 }
                 
                 if (!repo.SetVerCode(user.Login, 5, ref code, ref bSentEmail))
@@ -76,7 +76,7 @@ namespace EsWeb.Controllers
 
             SaveAppServerToCookie(appServer, p.Db);
             bool bCredentialExpire = false;
-            CESEnum_LoginErrResult loginErr = CESEnum_LoginErrResult.None;
+            CESEnum_LoginErrResult loginErr = CESEnum_LoginErrResult.kLoginNoError;
             ESUser user = null;
             string author = "";
 
@@ -87,19 +87,19 @@ namespace EsWeb.Controllers
                     p.WxAgentId, p.AppServer, p.VerCode, p.DingAgentId))
                 {
                     p.LoginErr = loginErr;
-                    if (loginErr == CESEnum_LoginErrResult.P2ResetPwd
-                       || loginErr == CESEnum_LoginErrResult.P2ChangePwd)
+                    if (loginErr == CESEnum_LoginErrResult.kLoginPwdExpired
+                       || loginErr == CESEnum_LoginErrResult.kLoginPwdExpired)
                     {
                         return Api(m_err.ErrNumber, m_err.ErrDescription, new { errType = (int)p.LoginErr }); //导致客户端刷新
                     }
-                    else if (loginErr == CESEnum_LoginErrResult.UserNWithdraw
-                        || loginErr == CESEnum_LoginErrResult.UserNWxBind||loginErr== CESEnum_LoginErrResult.UserWOtherEmpIdNotBind)
+                    else if (loginErr == CESEnum_LoginErrResult.kLoginUserLocked
+                        || loginErr == CESEnum_LoginErrResult.kLoginError||loginErr== CESEnum_LoginErrResult.kLoginError)
                     {
                         return Api(-4, "", new { errType = (int)loginErr }); //导致客户端刷新
                     }
-                    else if (loginErr == CESEnum_LoginErrResult.MobileLoginDeny
-                        || loginErr == CESEnum_LoginErrResult.WxWebLoginDeny
-                        ||  loginErr== CESEnum_LoginErrResult.DingWebLoginDeny)
+                    else if (loginErr == CESEnum_LoginErrResult.kLoginAcctCanNotUse
+                        || loginErr == CESEnum_LoginErrResult.kLoginAcctCanNotUse
+                        ||  loginErr== CESEnum_LoginErrResult.kLoginAcctCanNotUse)
                     {
                         return Api(-40, "", new { errType = (int)loginErr }); //导致客户端刷新
                     }
@@ -246,7 +246,7 @@ namespace EsWeb.Controllers
             //如果没取到，按名字取
             if (oApp == null || oApp.AppId == 0)
             {
-                oApp = oRepoApp.GetOne(CESEnum_KeyName.Name, app);
+                oApp = oRepoApp.GetOne(CESEnum_KeyName.esbyname, app);
                 if (oRepoApp.ErrNumber != 0)
                 {
                     EchoError(oRepoApp);

@@ -267,7 +267,7 @@ namespace EsWeb.Controllers
 
             cMenus menuItems = null;
             List<TmpWriteReadAcl> canWrites = null;
-            if (ranges.Exists(t => t.RangeType == MbRangeType.功能集))
+            if (ranges.Exists(t => t.RangeType == MbRangeType.Grp))
             {
                 #region 是否有写权限
                 cTmpRepo aclRepo = new cTmpRepo();
@@ -281,7 +281,7 @@ namespace EsWeb.Controllers
                 MbRangeType rangeType = range.RangeType;
                 switch (rangeType)
                 {
-                    case MbRangeType.文本:
+                    case MbRangeType.Txt:
                         #region
 
                         var picBlk = picRepo.GetOne(range.MRId);
@@ -298,7 +298,7 @@ namespace EsWeb.Controllers
                         });
                         #endregion
                         break;
-                    case MbRangeType.功能集:
+                    case MbRangeType.Grp:
                         #region
 
                         var items = funcRepo.GetAll(range.MRId);
@@ -376,11 +376,11 @@ namespace EsWeb.Controllers
                         rangesProps.Add(blkGrps);
                         #endregion
                         break;
-                    case MbRangeType.地球仪:
+                    case MbRangeType.DashBoard:
                         break;
-                    case MbRangeType.报表:
+                    case MbRangeType.DataList:
                         break;
-                    case MbRangeType.指标:
+                    case MbRangeType.KPI:
                         #region
 
                         var rp = kpiRepo.GetOne(range.MRId);
@@ -397,7 +397,7 @@ namespace EsWeb.Controllers
                         });
                         #endregion
                         break;
-                    case MbRangeType.待办列表:
+                    case MbRangeType.Todo:
                         #region
 
                         if (this.IsLogin)
@@ -423,7 +423,7 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
 
-                    case MbRangeType.最近使用:
+                    case MbRangeType.Recent:
                         #region
                         if (this.IsLogin)
                         {
@@ -431,7 +431,7 @@ namespace EsWeb.Controllers
                         }
                         #endregion
                         break;
-                    case MbRangeType.视图列表:
+                    case MbRangeType.DataList:
                         #region
 
                         var rl = rlRepo.GetOne(range.MRId);
@@ -461,7 +461,7 @@ namespace EsWeb.Controllers
                         }
                         #endregion
                         break;
-                    case MbRangeType.普通图片:
+                    case MbRangeType.Pics:
                         #region
                         var prp = picRepo.GetOne(range.MRId);
                         if (!string.IsNullOrWhiteSpace(prp.BgImage))//解压多个图片
@@ -564,7 +564,7 @@ namespace EsWeb.Controllers
                             pp = picPro;
                         }
 
-                        pp.RangeType = MbRangeType.文本;
+                        pp.RangeType = MbRangeType.Txt;
                         pp.MenuId = menuId;
                         pp.OrdNum = ordNum;
                         
@@ -585,7 +585,7 @@ namespace EsWeb.Controllers
                         grp.Title = mod.name;
                         grp.OrdNum = ordNum;
                         grp.MenuId = menuId;
-                        grp.RangeType = MbRangeType.功能集;
+                        grp.RangeType = MbRangeType.Grp;
                         grp.Prop = JsonConvert.SerializeObject(new { coln = mod.coln, icoPos = mod.icoPos, showTitle = mod.showTitle });
                         ranGeRepo.Save(grp);
 
@@ -648,7 +648,7 @@ namespace EsWeb.Controllers
 
                         kp.KPId = ConvertHelper.ToInt32(kpiPro.id);
 
-                        kp.RangeType = MbRangeType.指标;
+                        kp.RangeType = MbRangeType.KPI;
                         kp.MenuId = menuId;
                         kp.OrdNum = ordNum;
 
@@ -665,7 +665,7 @@ namespace EsWeb.Controllers
                             todo = ranGeRepo.GetOne(todo.MRId);
                         }
                         todo.Title = mod.name;
-                        todo.RangeType = MbRangeType.待办列表;
+                        todo.RangeType = MbRangeType.Todo;
                         todo.MenuId = menuId;
                         todo.OrdNum = ordNum;
 
@@ -682,7 +682,7 @@ namespace EsWeb.Controllers
                             rc = ranGeRepo.GetOne(rc.MRId);
                         }
                         rc.Title = mod.name;
-                        rc.RangeType = MbRangeType.最近使用;
+                        rc.RangeType = MbRangeType.Recent;
                         rc.MenuId = menuId;
                         rc.OrdNum = ordNum;
 
@@ -710,7 +710,7 @@ namespace EsWeb.Controllers
                         MbFuncInfo func = string.IsNullOrWhiteSpace(linkMode.objId) ? new MbFuncInfo() : mfRepo.GetFuncInfoByLinkId(linkMode.objId, false);
                         rl.FuncId = func.FuncId;
                         rl.Title = mod.name;
-                        rl.RangeType = MbRangeType.视图列表;
+                        rl.RangeType = MbRangeType.DataList;
                         rl.MenuId = menuId;
                         rl.OrdNum = ordNum;
                         rl.RecNum = linkMode.maxN;
@@ -772,7 +772,7 @@ namespace EsWeb.Controllers
                             pics = picBlk;
                         }
 
-                        pics.RangeType = MbRangeType.普通图片;
+                        pics.RangeType = MbRangeType.Pics;
                         pics.MenuId = menuId;
                         pics.OrdNum = ordNum;
 

@@ -25,17 +25,17 @@ namespace EsWeb.Controllers
         {
             if (ri != null)
             {
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._Flowchart) return "filebox";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._Img) return "img";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._GLocation) return "addr";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._2DCode) return "qrEncode";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._SignPic) return "sign";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._Link) return "url";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._GeneralFlowchart) return "file";
-                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType._Null)
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.pic) return "filebox";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.pic) return "img";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.location) return "addr";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.qrcode) return "qrEncode";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.signature) return "sign";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.url) return "url";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.pic) return "file";
+                if (rtf.SpecialBaseType == CESEnum_SpecialBaseType.num)
                 {
-                    if (rtf.BaseType == CESEnum_BaseType._Img) return "img";
-                    if (rtf.BaseType == CESEnum_BaseType._File) return "file";
+                    if (rtf.BaseType == CESEnum_BaseType.esBaseTypePic) return "img";
+                    if (rtf.BaseType == CESEnum_BaseType.esBaseTypeLink) return "file";
                 }
                 return ri.InputStyle;
             }
@@ -101,7 +101,7 @@ namespace EsWeb.Controllers
                         ranges.Add(new MbRange() { RangeId = rtt.DtId, RangeShowTitle = 0, RangeTitle = rtt.DtName, TabId = rtt.DtId, Items = RangeItems1, ColNumEachNum = 1 });
                     }
                 }
-                s.ShowType = Enum_ScenarioShowType._Detail;
+                s.ShowType = Enum_ScenarioShowType.normal;
                 s.RangeList = ranges;
                 s.LinkId = qryId.ToString();
             }
@@ -132,7 +132,7 @@ namespace EsWeb.Controllers
             // 添加到最近查询
             var oCES3 = new cESM();
             oCES3.Connect(thisConn.m_stateForEsCore3, "", "");
-            oCES3.SaveURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType._Qry, qryId.ToString(), 10);
+            oCES3.SaveURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.eRecQryOpen, qryId.ToString(), 10);
 
             MbFuncInfoRepository funcInfoRepo = new MbFuncInfoRepository(st);
             var oFuncInfo = funcInfoRepo.GetFuncInfoByLinkId(qryId.ToString());
@@ -171,9 +171,9 @@ namespace EsWeb.Controllers
                             int iType = ri.BaseType;
                             if (OldRtf != null)
                             {
-                                if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType._Flowchart) iType = (int)CESEnum_SpecialBaseType._Flowchart;
-                                else if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType._2DCode) iType = (int)CESEnum_SpecialBaseType._2DCode;
-                                else if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType._SignPic) iType = (int)CESEnum_SpecialBaseType._SignPic;
+                                if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType.pic) iType = (int)CESEnum_SpecialBaseType.pic;
+                                else if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType.qrcode) iType = (int)CESEnum_SpecialBaseType.qrcode;
+                                else if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType.signature) iType = (int)CESEnum_SpecialBaseType.signature;
                             }
                             var deta = model.QryData != null ? allFlds2[ri.RtfId] : "";
                             var val = deta;
@@ -181,7 +181,7 @@ namespace EsWeb.Controllers
                             var picName = "";
                             if (model.QryData != null && !string.IsNullOrWhiteSpace(TableFixLayout))
                             {
-                                if (ri.BaseType == (int)CESEnum_BaseType._Img)
+                                if (ri.BaseType == (int)CESEnum_BaseType.esBaseTypePic)
                                 {
                                     picName = model.QryData.GetPicFldPath(allFlds2[ri.RtfId]);
                                     if (!string.IsNullOrEmpty(picName))
@@ -189,7 +189,7 @@ namespace EsWeb.Controllers
                                         picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
                                     }
                                 }
-                                else if (ri.BaseType == (int)CESEnum_BaseType._File || iType == (int)CESEnum_SpecialBaseType._Flowchart)
+                                else if (ri.BaseType == (int)CESEnum_BaseType.esBaseTypeLink || iType == (int)CESEnum_SpecialBaseType.pic)
                                 {
                                     picName = model.QryData.GetLinkFldPath(allFlds2[ri.RtfId]);
                                     if (!string.IsNullOrEmpty(picName))
@@ -202,7 +202,7 @@ namespace EsWeb.Controllers
                                     }
                                 }
                             }
-                            var ict = OldRtf.FldId <= 0 ? "" : (model.QryData.Qry20.Fld(OldRtf.FldName).LinkType == Enum_LinkType.Null ? "" : model.QryData.Qry20.Ds.DtId + ":" + model.QryData.Qry20.Fld(OldRtf.FldName).FldId);
+                            var ict = OldRtf.FldId <= 0 ? "" : (model.QryData.Qry20.Fld(OldRtf.FldName).LinkType == Enum_LinkType.enolink ? "" : model.QryData.Qry20.Ds.DtId + ":" + model.QryData.Qry20.Fld(OldRtf.FldName).FldId);
                             rict.Add(new
                             {
                                 type = iType,
@@ -211,7 +211,7 @@ namespace EsWeb.Controllers
                                 group = "",
                                 hidden = (ri.Hidden == 1 || OldRtf.Hidden) ? true : false,
                                 label = ri.HideLabel == 1 ? true : false,
-                                id = (ri.ShowType != Enum_MbInventoryItemAdvShowType._Base ? ri.ItemId + "." + ri.ItemId : ri.RttId + "." + ri.RtfId),
+                                id = (ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? ri.ItemId + "." + ri.ItemId : ri.RttId + "." + ri.RtfId),
                                 name = string.IsNullOrWhiteSpace(ri.Title) ? ri.fldAliasOrName : ri.Title,
                                 headMark = ri.HeadMark,
                                 help = false,
@@ -260,9 +260,9 @@ namespace EsWeb.Controllers
                                 int iType = ri.BaseType;
                                 if (oRtf != null)
                                 {
-                                    if (oRtf.SpecialBaseType == CESEnum_SpecialBaseType._Flowchart) iType = (int)CESEnum_SpecialBaseType._Flowchart;
-                                    else if (oRtf.SpecialBaseType == CESEnum_SpecialBaseType._2DCode) iType = (oRtf.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.Text ? (int)CESEnum_SpecialBaseType._2DCode : (int)CESEnum_SpecialBaseType._Barcode);
-                                    else if (oRtf.SpecialBaseType == CESEnum_SpecialBaseType._SignPic) iType = (int)CESEnum_SpecialBaseType._SignPic;
+                                    if (oRtf.SpecialBaseType == CESEnum_SpecialBaseType.pic) iType = (int)CESEnum_SpecialBaseType.pic;
+                                    else if (oRtf.SpecialBaseType == CESEnum_SpecialBaseType.qrcode) iType = (oRtf.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.kUseTypeUnknow ? (int)CESEnum_SpecialBaseType.qrcode : (int)CESEnum_SpecialBaseType.qrcode);
+                                    else if (oRtf.SpecialBaseType == CESEnum_SpecialBaseType.signature) iType = (int)CESEnum_SpecialBaseType.signature;
                                 }
                                 var val = table != null ? table.FldValue(TableFixLayout, i2) : "";
                                 var deta = val;
@@ -270,7 +270,7 @@ namespace EsWeb.Controllers
                                 var picName = "";
                                 if (table != null && !string.IsNullOrWhiteSpace(TableFixLayout))
                                 {
-                                    if (ri.BaseType == (int)CESEnum_BaseType._Img)
+                                    if (ri.BaseType == (int)CESEnum_BaseType.esBaseTypePic)
                                     {
                                         picName = model.QryData.GetPicFldPath(val);
                                         if (!string.IsNullOrEmpty(picName))
@@ -278,7 +278,7 @@ namespace EsWeb.Controllers
                                             picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
                                         }
                                     }
-                                    else if (ri.BaseType == (int)CESEnum_BaseType._File || iType == (int)CESEnum_SpecialBaseType._Flowchart)
+                                    else if (ri.BaseType == (int)CESEnum_BaseType.esBaseTypeLink || iType == (int)CESEnum_SpecialBaseType.pic)
                                     {
                                         if (!string.IsNullOrEmpty(val))
                                         {
@@ -307,7 +307,7 @@ namespace EsWeb.Controllers
                                     group = "",
                                     hidden = (ri.Hidden == 1 || oRtf.UiProp.Hidden) ? true : false,
                                     label = ri.HideLabel == 1 ? true : false,
-                                    id = (ri.ShowType != Enum_MbInventoryItemAdvShowType._Base ? ri.ItemId + "." + ri.ItemId : ri.RttId + "." + ri.RtfId),
+                                    id = (ri.ShowType != Enum_MbInventoryItemAdvShowType.isField ? ri.ItemId + "." + ri.ItemId : ri.RttId + "." + ri.RtfId),
                                     name = string.IsNullOrWhiteSpace(ri.Title) ? ri.fldAliasOrName : ri.Title,
                                     headMark = ri.HeadMark,
                                     help = false,
@@ -427,7 +427,7 @@ namespace EsWeb.Controllers
                                     buttons = new List<object>(),
                                     hasRefresh = false,
                                     items = currentRanges,
-                                    key = (s.ScenarioType == Enum_ScenarioType._Print) ? "_prt" : s.TId.ToString(),
+                                    key = (s.ScenarioType == Enum_ScenarioType.PrintStyle) ? "_prt" : s.TId.ToString(),
                                     scenarioType = s.ShowType,
                                     showByFilter = ""
                                 });
@@ -436,9 +436,9 @@ namespace EsWeb.Controllers
             if (!string.IsNullOrWhiteSpace(oFuncInfo.IconProp)) oFuncInfo2 = ConvertHelper.ToJsonObj<IconProp>(oFuncInfo.IconProp);
             MakeWaterMarkingWrapper(oFuncInfo);
             var fieldsDesc = new List<cESQryFld>();
-            fieldsDesc.AddRange(model.QryData.Qry20.Flds.Where(fld => fld.BaseType == CESEnum_BaseType._Date || fld.BaseType == CESEnum_BaseType._Num || !string.IsNullOrEmpty(fld.DataFormat)));
+            fieldsDesc.AddRange(model.QryData.Qry20.Flds.Where(fld => fld.BaseType == CESEnum_BaseType.esBaseTypeDate || fld.BaseType == CESEnum_BaseType.esBaseTypeNum || !string.IsNullOrEmpty(fld.DataFormat)));
             foreach (var subt in model.QryData.Qry20.SubTabs)
-                fieldsDesc.AddRange(subt.Flds.Where(fld => fld.BaseType == CESEnum_BaseType._Date || fld.BaseType == CESEnum_BaseType._Num || !string.IsNullOrEmpty(fld.DataFormat)));
+                fieldsDesc.AddRange(subt.Flds.Where(fld => fld.BaseType == CESEnum_BaseType.esBaseTypeDate || fld.BaseType == CESEnum_BaseType.esBaseTypeNum || !string.IsNullOrEmpty(fld.DataFormat)));
 
             var fieldsInfo = fieldsDesc
                     .Select(fld => new { fid = fld.FldId, name = string.IsNullOrEmpty(fld.Alias) ? fld.FldName : fld.Alias, bType = fld.BaseType, spBType = fld.SpecialBaseType, fmt = string.IsNullOrEmpty(fld.DataFormat) ? null : DataFmtParam.FromXmlString(fld.DataFormat, false) });
@@ -571,14 +571,14 @@ namespace EsWeb.Controllers
             }
             foreach (var item in il.Items)
             {
-                if (item.UseType == Enum_MbFldUseType._Filter)
+                if (item.UseType == Enum_MbFldUseType.ListFilter)
                 {
                     spec.filterFlds.Add(new FilterFld
                     {
                         FldId = item.FldId.ToString()
                     });
                 }
-                else if (item.UseType == Enum_MbFldUseType._Filter2)
+                else if (item.UseType == Enum_MbFldUseType.ListFilterText)
                 {
                     spec.filterFlds.Add(new FilterFld
                     {
@@ -586,7 +586,7 @@ namespace EsWeb.Controllers
                         UseText=true
                     });
                 }
-                else if (item.UseType == Enum_MbFldUseType._Total)
+                else if (item.UseType == Enum_MbFldUseType.Total)
                 {
                     spec.totalFlds.Add(item.FldId.ToString());
                 }
@@ -622,7 +622,7 @@ namespace EsWeb.Controllers
                 wuse=oFuncInfo.WaterMarkingUseRange,
                 wut=oFuncInfo.WaterMarkingUseType,
                 jsConfig = jsConfig,
-                visitor = st.loginInfo.loginType == CESEnum_LoginType._WxMpUser
+                visitor = st.loginInfo.loginType == CESEnum_LoginType.logWxMp
             });
         }
 
@@ -646,7 +646,7 @@ namespace EsWeb.Controllers
 
             if (!IsLogin && !oFuncInfo.Visitor) return Api();
 
-            if (st.loginInfo.loginType == CESEnum_LoginType._WxMpUser)
+            if (st.loginInfo.loginType == CESEnum_LoginType.logWxMp)
             {
                 if (!HasAuthByWxMpMenu(oFuncInfo.LinkId))
                 {
@@ -680,7 +680,7 @@ namespace EsWeb.Controllers
             int totalCount = 0;
             string errText = "";
             // 查询记录
-            CLDBCommon.IESRecordset rset = repoQry.GetData(qry, ref totalCount, ref errText, 0, 1, conFilter, "", false, "", CESEnum_OrdType.None, Util.ToKeywordFilter(filter), 0, 0, "", "", flds, true);
+            CLDBCommon.IESRecordset rset = repoQry.GetData(qry, ref totalCount, ref errText, 0, 1, conFilter, "", false, "", CESEnum_OrdType.eOrderByNone, Util.ToKeywordFilter(filter), 0, 0, "", "", flds, true);
 
             if (rset == null)
             {
@@ -716,7 +716,7 @@ namespace EsWeb.Controllers
             if (!IsLogin && !oFuncInfo.Visitor)
                 EchoError(-1, Util.GetString(mRm, "R83186", "连接不存在"));
             int uId = (dgn == 1) ? 0 : UserId;
-            if (st.loginInfo.loginType == CESEnum_LoginType._WxMpUser)
+            if (st.loginInfo.loginType == CESEnum_LoginType.logWxMp)
             {
                 if (HasAuthByWxMpMenu(oFuncInfo.LinkId))
                 {
@@ -800,7 +800,7 @@ namespace EsWeb.Controllers
             DataTable dt = new DataTable();
             if ((!qry.ShowByFilter) || !(string.IsNullOrEmpty(filter) && string.IsNullOrEmpty(conFilter)))
             {
-                dt = Util.ToDataTable(repoQry.GetData(qry, ref totalCount, ref errText, pageSize, pageId, conFilter, "", false, "", CESEnum_OrdType.None, Util.ToKeywordFilter(filter), 0, 0, "", ""));
+                dt = Util.ToDataTable(repoQry.GetData(qry, ref totalCount, ref errText, pageSize, pageId, conFilter, "", false, "", CESEnum_OrdType.eOrderByNone, Util.ToKeywordFilter(filter), 0, 0, "", ""));
             }
 
             var rt = AppendInfo(dt, il, qry, totalCount);
@@ -859,7 +859,7 @@ namespace EsWeb.Controllers
                 cond.SetAttribute("leftBracket", fm.leftBracket);
                 cond.SetAttribute("rightBracket", fm.rightBracket);
                 cond.SetAttribute("logic", fm.logic);
-                if (fld.BaseType == CESEnum_BaseType._Date)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     if (fm.op == "=" || fm.op == ">" || fm.op == "<" || fm.op == ">=" || fm.op == "<=")
                     {
@@ -886,11 +886,11 @@ namespace EsWeb.Controllers
             }
             /* 判断返回的rs是否包含所有要求字段 */
             List<int> fldList = new List<int>();
-            if (inventoryList.ShowType == Enum_MbInventoryShowType._DoublePart)
+            if (inventoryList.ShowType == Enum_MbInventoryShowType.Normal)
             {
                 foreach (var itemAdv in inventoryList.ItemAdvs)
                 {
-                    if (itemAdv.ShowType == Enum_MbInventoryItemAdvShowType._Base && itemAdv.FldId > 0) fldList.Add(itemAdv.FldId);
+                    if (itemAdv.ShowType == Enum_MbInventoryItemAdvShowType.isField && itemAdv.FldId > 0) fldList.Add(itemAdv.FldId);
                 }
             }
             else
@@ -919,7 +919,7 @@ namespace EsWeb.Controllers
             }
             foreach (var item in inventoryList.Items)
             {
-                if (item.UseType == Enum_MbFldUseType._Total)
+                if (item.UseType == Enum_MbFldUseType.Total)
                 {
                     fldList.Add(item.FldId);
                 }
@@ -960,12 +960,12 @@ namespace EsWeb.Controllers
                 }
             }
 
-            var picRelateFlds = usedFlds.Where(f => !f.Hidden && f.BaseType == CESEnum_BaseType._Img).Select(f => "F" + f.FldId.ToString()).ToList();
+            var picRelateFlds = usedFlds.Where(f => !f.Hidden && f.BaseType == CESEnum_BaseType.esBaseTypePic).Select(f => "F" + f.FldId.ToString()).ToList();
             var picValues = new List<string>();
-            var attRelateFlds = usedFlds.Where(f => !f.Hidden && f.BaseType == CESEnum_BaseType._File).Select(f => "F" + f.FldId.ToString()).ToList();
+            var attRelateFlds = usedFlds.Where(f => !f.Hidden && f.BaseType == CESEnum_BaseType.esBaseTypeLink).Select(f => "F" + f.FldId.ToString()).ToList();
             var attValues = new List<string>();
 
-            bool hasLocFld = inventoryList.ShowType == Enum_MbInventoryShowType._MapList && inventoryList.LocFldId > 0;
+            bool hasLocFld = inventoryList.ShowType == Enum_MbInventoryShowType.Map && inventoryList.LocFldId > 0;
             var locValues = new List<string>();
             for (var i = 0; i < dt.Rows.Count; i++)
             {

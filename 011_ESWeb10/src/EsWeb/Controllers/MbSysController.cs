@@ -882,13 +882,13 @@ namespace EsWeb.Controllers
 
             foreach (var m in menus)
             {
-                if (m.MenuType == CESEnum_MpMenuType.QryObj || m.MenuType == CESEnum_MpMenuType.DoFlow)
+                if (m.MenuType == CESEnum_MpMenuType.list || m.MenuType == CESEnum_MpMenuType.form)
                 {
                     // Query and flow menus get their link rebuilt from the account URL on every
                     // publish, so a stored LinkUrl is overwritten for these types. For example, a
                     // DoFlow item with LinkObjId 7 gives "{base}/WxApp/OpenTmp?wx={account}&id=7".
                     // Other menu types keep the LinkUrl they were saved with.
-                    m.LinkUrl = string.Format("{0}/WxApp/{1}?wx={2}&id={3}", baseUrl, (m.MenuType == CESEnum_MpMenuType.DoFlow ? "OpenTmp" : "DoQry"), wx.WxAccount, m.LinkObjId);
+                    m.LinkUrl = string.Format("{0}/WxApp/{1}?wx={2}&id={3}", baseUrl, (m.MenuType == CESEnum_MpMenuType.form ? "OpenTmp" : "DoQry"), wx.WxAccount, m.LinkObjId);
                 }
             }
 

@@ -222,8 +222,8 @@ namespace EsWeb.Controllers
             {
                 var tmpRepo = new cTmpRepo(); tmpRepo.Connect(McpSt(), "", "");
                 cTmp tmp = null;
-                if (rtId.Length > 0) tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.Id, false, false);
-                if (tmp == null && rtName.Length > 0) tmp = tmpRepo.GetOne(rtName, CESEnum_KeyName.Name, false, false);
+                if (rtId.Length > 0) tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
+                if (tmp == null && rtName.Length > 0) tmp = tmpRepo.GetOne(rtName, CESEnum_KeyName.esbyname, false, false);
                 if (tmp == null) return McpResult.Err(109, McpResult.Text(109) + "," + tmpRepo.ErrDescription, eHint);
                 var oRtts = GetTmpTablesForMcp(tmp.RtId, 0);
                 if (oRtts == null || oRtts.Count == 0) return McpResult.Err(206, McpResult.Text(206) + "," + m_err.ErrDescription, eHint);
@@ -240,7 +240,7 @@ namespace EsWeb.Controllers
                         var isPk = fld.IsPk; if (isPk) pkNames.Add(fld.Name);
                         fields.Add(new { name = fld.Name, alias = alias, baseType = ToMcpFldType(fld.BaseType), required = fld.NotNull && !fld.IsIdentity && !fld.IsVirtual, writable = (!fld.IsIdentity && !fld.IsVirtual), isKey = isPk });
                     }
-                    data.Add(new { dtName = dt.Name, isSub = (dt.Style != CESEnum_TabStyle.Main), pkFields = pkNames, fields = fields });
+                    data.Add(new { dtName = dt.Name, isSub = (dt.Style != CESEnum_TabStyle.unknown), pkFields = pkNames, fields = fields });
                 }
                 return McpResult.Ok(eHint).Set("data", new { rtId = tmp.RtId, rtName = tmp.Name ?? "", dataTabs = data });
             }
@@ -259,9 +259,9 @@ namespace EsWeb.Controllers
         {
             switch (baseType)
             {
-                case CESEnum_BaseType.Int: return 1;
-                case CESEnum_BaseType.Text: return 2;
-                case CESEnum_BaseType.Double: return 3;
+                case CESEnum_BaseType.esBaseTypeNum: return 1;
+                case CESEnum_BaseType.esBaseTypeString: return 2;
+                case CESEnum_BaseType.esBaseTypeNum: return 3;
                 default: return 2;
             }
         }
@@ -282,16 +282,16 @@ namespace EsWeb.Controllers
             try
             {
                 var tmpRepo = new cTmpRepo(); tmpRepo.Connect(McpSt(), "", "");
-                var tmp = tmpRepo.GetOne(rtName, CESEnum_KeyName.Name, false, false);
+                var tmp = tmpRepo.GetOne(rtName, CESEnum_KeyName.esbyname, false, false);
                 if (tmp == null) return McpResult.Err(109, McpResult.Text(109), eHint);
-                if (!HasAuth(tmp.RtId, Enum_TmpAcl.Re_)) return McpResult.Err(202, McpResult.Text(202), eHint);
+                if (!HasAuth(tmp.RtId, Enum_TmpAcl.eAciR)) return McpResult.Err(202, McpResult.Text(202), eHint);
                 var oRtts = GetTmpTablesForMcp(tmp.RtId, 0);
                 if (oRtts == null || oRtts.Count == 0) return McpResult.Err(206, McpResult.Text(206), eHint);
                 if (pageSize <= 0) pageSize = 50;
                 if (pageSize > 100) return McpResult.Err(108, McpResult.Text(108), eHint);
                 if (pageNo <= 0) pageSize = 0;
                 var mainDt = FindMainTable(oRtts);
-                var identityField = SqlHelper.SysFldName(CESEnum_SysFld.Identity);
+                var identityField = SqlHelper.SysFldName(CESEnum_SysFld.sysRcId);
                 var rcWhere = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
                 var dataWhere = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
                 GetWhere(conds, ref rcWhere, ref dataWhere);
@@ -406,8 +406,8 @@ namespace EsWeb.Controllers
                     var isMain = dtName == qry.Ds.DtName;
                     var flds = isMain ? qry.Flds : qry.SubTabs.FirstOrDefault(t => t.DtName == dtName).Flds;
                     var aliasByName = flds.ToDictionary(t => t.FldName, t => !string.IsNullOrEmpty(t.Alias) ? t.Alias : t.FldName, StringComparer.OrdinalIgnoreCase);
-                    var picNames = flds.Where(t => t.BaseType == CESEnum_BaseType.Pic).Select(t => t.FldName).ToList();
-                    var linkNames = flds.Where(t => t.BaseType == CESEnum_BaseType.Link).Select(t => t.FldName).ToList();
+                    var picNames = flds.Where(t => t.BaseType == CESEnum_BaseType.esBaseTypePic).Select(t => t.FldName).ToList();
+                    var linkNames = flds.Where(t => t.BaseType == CESEnum_BaseType.esBaseTypeLink).Select(t => t.FldName).ToList();
                     if (!isMain) subTabData.Add(dtName, new Dictionary<string, List<ResponeQryData._data>>(StringComparer.OrdinalIgnoreCase));
                     using (var oRs = rdt[dtName])
                     {
@@ -519,14 +519,14 @@ namespace EsWeb.Controllers
                 {
                     var tmpRepo = new cTmpRepo();
                     tmpRepo.Connect(McpSt(), "", "");
-                    var tmp = tmpRepo.GetOne(rtName, CESEnum_KeyName.Name, false, false);
+                    var tmp = tmpRepo.GetOne(rtName, CESEnum_KeyName.esbyname, false, false);
                     if (tmp == null) return McpResult.Err(109, McpResult.Text(109), eHint);
-                    if (!HasAuth(tmp.RtId, Enum_TmpAcl.U_)) return McpResult.Err(202, McpResult.Text(202), eHint);
+                    if (!HasAuth(tmp.RtId, Enum_TmpAcl.eAciU)) return McpResult.Err(202, McpResult.Text(202), eHint);
                     var tableRepo = new ESRtTableRepo(); tableRepo.Connect(McpSt(), "", "");
                     var oRtts = tableRepo.GetAll(tmp.RtId, true, false, false, false);
                     if (oRtts == null || oRtts.Count == 0) return McpResult.Err(206, McpResult.Text(206), eHint);
                     var mainDt = "";
-                    foreach (var dt in oRtts) if (dt.Style == CESEnum_TabStyle.Main) { mainDt = dt.Name; break; }
+                    foreach (var dt in oRtts) if (dt.Style == CESEnum_TabStyle.unknown) { mainDt = dt.Name; break; }
                     foreach (var rec in records) foreach (var dtRec in rec.dts)
                     {
                         var oTable = oRtts.Item(dtRec.dtName);
@@ -669,7 +669,7 @@ namespace EsWeb.Controllers
 
         private static string FindMainTable(ESRtTables oRtts)
         {
-            foreach (var oDt in oRtts) if (oDt.Style == CESEnum_TabStyle.Main) return oDt.Name;
+            foreach (var oDt in oRtts) if (oDt.Style == CESEnum_TabStyle.unknown) return oDt.Name;
             return oRtts.Item(0).Name;
         }
 

@@ -92,8 +92,8 @@ namespace EsWeb.Controllers
                     mailMerge = tmpWord.MailMerge,
                     mergeRow = tmpWord.MergeRow,
                     mergeCol = tmpWord.MergeCol,
-                    isTable = tmpWord.ExportFileType == CESEnum_ExportFileType.TableOnly || tmpWord.ExportFileType == CESEnum_ExportFileType.BothFormat,
-                    isWord = tmpWord.ExportFileType == CESEnum_ExportFileType.DocOnly || tmpWord.ExportFileType == CESEnum_ExportFileType.BothFormat,
+                    isTable = tmpWord.ExportFileType == CESEnum_ExportFileType.WordOrExcelOnly || tmpWord.ExportFileType == CESEnum_ExportFileType.All,
+                    isWord = tmpWord.ExportFileType == CESEnum_ExportFileType.WordOrExcelOnly || tmpWord.ExportFileType == CESEnum_ExportFileType.All,
                     customSubTmp = tmpWord.CustomSubTmp,
                     wordFormat = (int)tmpWord.FileFormat,
                     logoPath = Util.DynamicImgPath(tmpWord.LogoPath),
@@ -158,8 +158,8 @@ namespace EsWeb.Controllers
             {
                 CreateNamingRuleSpec = tmpWord.NamingRule.CreateNamingRuleSpec,
                 ReCreateNamingRuleSpec = tmpWord.NamingRule.ReCreateNamingRuleSpec,
-                DefaultCreateNamingRuleSpec = tmpWord.NamingRule.DefaultNotice(CESEnum_TmpWordNamingRule.Create),
-                DefaultReCreateNamingRuleSpec = tmpWord.NamingRule.DefaultNotice(CESEnum_TmpWordNamingRule.ReCreate),
+                DefaultCreateNamingRuleSpec = tmpWord.NamingRule.DefaultNotice(CESEnum_TmpWordNamingRule.create),
+                DefaultReCreateNamingRuleSpec = tmpWord.NamingRule.DefaultNotice(CESEnum_TmpWordNamingRule.reCreate),
             };
 
 
@@ -309,7 +309,7 @@ namespace EsWeb.Controllers
 
             rule.RuleName = name;
             rule.RtId = rtId;
-            rule.RuleType = Enum_RuleType.DB;
+            rule.RuleType = Enum_RuleType.eRuleUpd;
             rule.Dts = dts;
             rule.IsDistinct = isDistinct;
             rule.PageSize = pageSize;
@@ -476,17 +476,17 @@ namespace EsWeb.Controllers
 
                 if (dbTable.Name == "simple")
                 {
-                    tmpTable.Style = CESEnum_TabStyle.Single;
+                    tmpTable.Style = CESEnum_TabStyle.simple;
                 }
                 else
                 {
                     if (dbTable.Fields[0].Name.StartsWith("c_")) //简单明细表
                     {
-                        tmpTable.Style = CESEnum_TabStyle.SimpleList;
+                        tmpTable.Style = CESEnum_TabStyle.byRow;
                     }
                     else
                     {
-                        tmpTable.Style = CESEnum_TabStyle.Form;
+                        tmpTable.Style = CESEnum_TabStyle.simple;
                     }
                 }
                 foreach (var fld in dbTable.Fields)

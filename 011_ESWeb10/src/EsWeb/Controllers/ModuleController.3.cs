@@ -86,7 +86,7 @@ namespace EsWeb.Controllers
             re.Connect(st);
             var one = String.IsNullOrEmpty(rtId)
                ? new ESTmpWord()
-               : re.GetOne(rtId, CESEnum_KeyName.Id);
+               : re.GetOne(rtId, CESEnum_KeyName.esById);
             if (one == null)
             {
                 EchoError(re);
@@ -105,8 +105,8 @@ namespace EsWeb.Controllers
                 }
             }
             one.Ver = 1;
-            one.ObjType = CESEnum_objType.ebAccObjWord;
-            one.OpType = CESEnum_opType.ebAccOpReport;
+            one.ObjType = CESEnum_objType.objUnknown;
+            one.OpType = CESEnum_opType.opDisplay;
             one.MailMerge = mm;
             one.CreUid = st.loginInfo.userId;
             one.MergeRow = r;
@@ -237,7 +237,7 @@ namespace EsWeb.Controllers
         {
             var re = new ESTmpWordRepo();
             re.Connect(st);
-            var one = re.GetOne(rtId, CESEnum_KeyName.Id);
+            var one = re.GetOne(rtId, CESEnum_KeyName.esById);
             if (one == null)
             {
                 EchoError(re);
@@ -280,8 +280,8 @@ namespace EsWeb.Controllers
                     }
                 }
                 tmp.Ver = 1;
-                tmp.ObjType = CESEnum_objType.ebAccObjWord;
-                tmp.OpType = CESEnum_opType.ebAccOpReport;
+                tmp.ObjType = CESEnum_objType.objUnknown;
+                tmp.OpType = CESEnum_opType.opDisplay;
                 tmp.MailMerge = mm;
                 tmp.CreUid = st.loginInfo.userId;
                 tmp.MergeRow = r;
@@ -348,7 +348,7 @@ namespace EsWeb.Controllers
             }
             var re = new ESTmpWordRepo();
             re.Connect(st);
-            var one = re.GetOne(rtId, CESEnum_KeyName.Id);
+            var one = re.GetOne(rtId, CESEnum_KeyName.esById);
             if (one == null)
             {
                 EchoError(re);
@@ -372,7 +372,7 @@ namespace EsWeb.Controllers
             }
             var re2 = new cBORepo();
             re2.Connect(st);
-            var list2 = re2.GetAll(new CESType_FilterObj() { ObjTypes = String.Join(",", (int)CESEnum_objType.ebAccObjText, (int)CESEnum_objType.ebAccObjRichText), OpType = (int)CESEnum_opType.ebAccOpReport });
+            var list2 = re2.GetAll(new CESType_FilterObj() { ObjTypes = String.Join(",", (int)CESEnum_objType.objUnknown, (int)CESEnum_objType.objUnknown), OpType = (int)CESEnum_opType.opDisplay });
             if (list2 == null)
             {
                 EchoError(re2);
@@ -435,7 +435,7 @@ namespace EsWeb.Controllers
             {
                 var re2 = new cBORepo();
                 re2.Connect(st);
-                var list2 = re2.GetAll(new CESType_FilterObj() { ObjTypes = String.Join(",", (int)CESEnum_objType.ebAccObjText, (int)CESEnum_objType.ebAccObjRichText), OpType = (int)CESEnum_opType.ebAccOpReport });
+                var list2 = re2.GetAll(new CESType_FilterObj() { ObjTypes = String.Join(",", (int)CESEnum_objType.objUnknown, (int)CESEnum_objType.objUnknown), OpType = (int)CESEnum_opType.opDisplay });
                 if (list2 == null)
                 {
                     EchoError(re2);
@@ -494,20 +494,20 @@ namespace EsWeb.Controllers
             var filter = new CLDBCommon.CESType_FilterWebApiRequestLog();
             switch (dateType)
             {
-                case CesEnum_FilterDateType.EFDToday:
+                case CesEnum_FilterDateType.CesToday:
                     filter.startDate = DateTime.Now.Date;
                     filter.endDate = DateTime.Now.Date;
                     break;
-                case CesEnum_FilterDateType.EFDYesterday:
+                case CesEnum_FilterDateType.CesYesterday:
                     filter.startDate = DateTime.Now.Date.AddDays(-1);
                     filter.endDate = filter.startDate;
                     break;
-                case CesEnum_FilterDateType.EFDCurWeek:
+                case CesEnum_FilterDateType.CesWeek:
                     int dayOfWeek = (int)DateTime.Now.DayOfWeek;
                     filter.startDate = DateTime.Now.Date.AddDays(1 - (dayOfWeek == 0 ? 7 : dayOfWeek));
                     filter.endDate = DateTime.Now.Date;
                     break;
-                case CesEnum_FilterDateType.EFDCurMonth:
+                case CesEnum_FilterDateType.CesMonth:
                     filter.startDate = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1);
                     filter.endDate = DateTime.Now.Date;
                     break;

@@ -53,8 +53,8 @@ namespace EsWeb.Controllers {
 			qry.EmailBody = this.StdQryDesc2Spec(qry.RmdByMail ? emailBody : "", true, qry);
 
 			// 调度时间默认为每天执行一次，无须Wks和Months
-			if (schedule.Cycle != CESEnum_TimeUnit.cesTimeDay) { schedule.Wks = "0,0,0,0,0,0,0"; }
-			if (schedule.Cycle != CESEnum_TimeUnit.cesTimeMonth) { schedule.Months = ""; }
+			if (schedule.Cycle != CESEnum_TimeUnit.tuDay) { schedule.Wks = "0,0,0,0,0,0,0"; }
+			if (schedule.Cycle != CESEnum_TimeUnit.tuMonth) { schedule.Months = ""; }
 			if (schedule.TimesOneDay == 1) {
 				schedule.Interval = 1;
 				schedule.ValUnit = 0;
@@ -417,7 +417,7 @@ namespace EsWeb.Controllers {
 			object tb = new { Table = GetTmpTblDef(rtId, true).data };
 			var repo = new ESSmCmdFillRepo();
 			repo.Connect(st);
-			ESSmCmd_Fill obj = repo.GetOne(CESEnum_KeyName.sknRt_Id, rtId);
+			ESSmCmd_Fill obj = repo.GetOne(CESEnum_KeyName.esByRt, rtId);
 			if (obj != null)
 			{
 				List<int> assigns = new List<int>();
@@ -487,7 +487,7 @@ namespace EsWeb.Controllers {
 		{
 			var repo = new ESSmCmdFillRepo();
 			repo.Connect(st);
-			var obj = cmdId == 0 ? new ESSmCmd_Fill { RtId = rtId } : repo.GetOne(CESEnum_KeyName.sknCmdId, cmdId);
+			var obj = cmdId == 0 ? new ESSmCmd_Fill { RtId = rtId } : repo.GetOne(CESEnum_KeyName.esById, cmdId);
 			if (obj == null)
 			{
 				EchoError(repo);

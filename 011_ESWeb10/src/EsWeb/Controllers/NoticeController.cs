@@ -242,7 +242,7 @@ namespace EsWeb.Controllers
             var repo = new ESNoticeRepo();
             repo.Connect(st);
             var obj = string.IsNullOrEmpty(id)
-                    ? new ESNotice { NoticeType = CESEnum_NoticeType.AppMsg, AppId = st.loginInfo.appId }
+                    ? new ESNotice { NoticeType = CESEnum_NoticeType.esNtAuto, AppId = st.loginInfo.appId }
                     : repo.GetOne(id);
             if (obj == null) EchoError(repo);
             obj.Title = title;

@@ -194,7 +194,7 @@ namespace EsWeb.Controllers
 				
 				string picPath = st.loginInfo.workDir + Path.DirectorySeparatorChar + pic.GetAttribute("path");
 				if (!System.IO.File.Exists(picPath)) {
-					if (st.loginInfo.loginType == CESEnum_LoginType.Local || getFromYes) {
+					if (st.loginInfo.loginType == CESEnum_LoginType.logUnknow || getFromYes) {
 						continue;
 					}
 					var repo = new cTmpRepo();
@@ -534,7 +534,7 @@ namespace EsWeb.Controllers
                             for (int Y = 0; Y < oWebBook.Tabs.Count; Y++) {
                                 //循环块
                                 var xlTable = oWebBook.Tabs.Item(Y);
-                                if (xlTable.Style == CESEnum_TabStyle.Entity) {
+                                if (xlTable.Style == CESEnum_TabStyle.unknown) {
                                     for (var x = 0; x < xlTable.Flds.Count; x++) {
                                         //循环单元格
                                         XlField xlField = xlTable.Flds[x];
@@ -693,15 +693,15 @@ namespace EsWeb.Controllers
         {
             var t_Prop = new BOTable();
             t_Prop.SetTableName("_prop", "", "", "", "");
-            t_Prop.AddField("AppName", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true,
+            t_Prop.AddField("AppName", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true,
                             "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("RtId", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("SheetId", ESDataTypes.INT, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("PropType", ESDataTypes.INT, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("PropName", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("PropValue1", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("PropValue2", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
-            t_Prop.AddField("DisplayValue", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.NONE, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("RtId", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("SheetId", ESDataTypes.INT, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("PropType", ESDataTypes.INT, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("PropName", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("PropValue1", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("PropValue2", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+            t_Prop.AddField("DisplayValue", ESDataTypes.CHAR, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
             return t_Prop;
         }
         private void AddSheetProp(int sheetId, string propName, string propValue, int rowIndex)
@@ -1004,7 +1004,7 @@ namespace EsWeb.Controllers
                             for (var j = 0; j < oWebBook.Tabs.Count; j++) {
                                 //循环块
                                 var xlTable = oWebBook.Tabs.Item(j);
-                                if (xlTable.Style == CESEnum_TabStyle.Entity) {
+                                if (xlTable.Style == CESEnum_TabStyle.unknown) {
                                     for (var k = 0; k < xlTable.Flds.Count; k++) {
                                         //循环单元格
                                         XlField xlField = xlTable.Flds[k];

@@ -57,7 +57,7 @@ namespace EsWeb.Controllers
             }
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(st);
-            cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.rtId, false, false);
+            cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esByRt, false, false);
             if (tmp == null)
             {
                 EchoError(tmpRepo);

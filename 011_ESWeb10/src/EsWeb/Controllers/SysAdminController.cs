@@ -1259,7 +1259,7 @@ namespace EsWeb.Controllers
                 syncset.DB = oApp.Db;
             }
 
-            if(syncset.SyncRole == CESEnum_SyncRole.Dist) //Dist服务器
+            if(syncset.SyncRole == CESEnum_SyncRole.Publisher) //Dist服务器
             {
                 var tid = new Thread(new ThreadStart(() =>
                 {
@@ -1415,10 +1415,10 @@ namespace EsWeb.Controllers
             var oldDistServer = oMS.DistServer;
             oMS.DistServer = oSync.DistServer;
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Week)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
                 schedule.Wks = "0000000";
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Year)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuYear)
                 schedule.Months = "";
 
             if(schedule.TimesOneDay == 1)
@@ -1481,10 +1481,10 @@ namespace EsWeb.Controllers
             SyncHelper oHelper = new SyncHelper(oRepo);
             SyncMsg msg = new SyncMsg();
             if(iSyncId == 0)
-                msg.Op = CESEnum_Syncop.AppReg;
+                msg.Op = CESEnum_Syncop.esopRegist;
             else
             {
-                msg.Op = CESEnum_Syncop.SubUpd;
+                msg.Op = CESEnum_Syncop.esopChangeServerName;
                 msg.SubServerNo = oMS.SubServerNo;
             }
             msg.Db = oMS.DB;
@@ -1676,7 +1676,7 @@ namespace EsWeb.Controllers
             int pageId = ConvertHelper.ToInt32(Request["pageId"]);
             cTmpRepo oTmpRepo = new cTmpRepo();
             oTmpRepo.Connect(thisConn.m_stateForEsCore3,oApp.Db);
-            var tmps = oTmpRepo.GetAll("",cid).ToList().Where(o => o.ObjType == CESEnum_objType.Org).ToList();
+            var tmps = oTmpRepo.GetAll("",cid).ToList().Where(o => o.ObjType == CESEnum_objType.objUnknown).ToList();
 
             return Api(new{
                        tmps
@@ -1724,7 +1724,7 @@ namespace EsWeb.Controllers
                                 RtId = tmp.RtId,
                                 SubServerId = subServerId,
                                 SyncId = syncId,
-                                Direction = CESEnum_SyncDirection.Begin
+                                Direction = CESEnum_SyncDirection.All
                             });
                         }
                         else
@@ -1743,7 +1743,7 @@ namespace EsWeb.Controllers
                             RtId = tmp.RtId,
                             SubServerId = subServerId,
                             SyncId = syncId,
-                            Direction = CESEnum_SyncDirection.Begin
+                            Direction = CESEnum_SyncDirection.All
                         });
                     }//end foreach.
                     if(oSyncSetting.Scopes.ContainsKey(subServerId))
@@ -1809,7 +1809,7 @@ namespace EsWeb.Controllers
                 UserId            = thisConn.m_stateForEsCore3.loginInfo.userId,
                 UserLogin         = thisConn.m_stateForEsCore3.loginInfo.userLogin,
                 UserName          = thisConn.m_stateForEsCore3.loginInfo.userName,
-                LoginType         = CESEnum_LoginType.ESApp,
+                LoginType         = CESEnum_LoginType.logPC,
                 OpenId            = thisConn.m_stateForEsCore3.loginInfo.openId,
                 AuthToken         = Guid.NewGuid().ToString(),
                 AuthTokenExpire   = DateTime.Now.AddHours(4),
@@ -2365,7 +2365,7 @@ namespace EsWeb.Controllers
 
             //更新全局设置
             if (oldTimeOut != oSet.TimeOut)
-                Util.SendESMsg(st, CESEnum_IMesop.Global_Config_Changed);
+                Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             //统一应用管理账号
             if(oSet.MaintainUser && consolidatedAccount)
@@ -2427,7 +2427,7 @@ namespace EsWeb.Controllers
             if(!oRepo.SaveSysOpInteval(list))
                 EchoError(oRepo);
 
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Config_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -2812,10 +2812,10 @@ namespace EsWeb.Controllers
                 {
                     imSetting = Util.Mixin(oImSetting, new
                         {
-                            client = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.Client),
-                            wx = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.WX),
-                            ding = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.Ding),
-                            fs = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.Fs),
+                            client = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.client),
+                            wx = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.wx),
+                            ding = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.ding),
+                            fs = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.fs),
                             imRemainingAction = Global.g_oIni.imRemainingAction == 1
                         })
                 }
@@ -2861,13 +2861,13 @@ namespace EsWeb.Controllers
             //即时推送通道
             var imTargetEnable = 0;
             if (client)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.Client;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.client;
             if (wx)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.WX;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.wx;
             if (ding)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.Ding;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.ding;
             if (fs)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.Fs;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.fs;
             if (imTargetEnable == 0)
                 imTargetEnable = -1;
             if (client && wx && ding && fs)
@@ -3057,7 +3057,7 @@ namespace EsWeb.Controllers
             CESType_FilterTaskSche oFilter = new CESType_FilterTaskSche();
             oFilter.StartDate = DateTime.MinValue;
             oFilter.EndDate = DateTime.MinValue;
-            oFilter.TaskType = CESEnum_AutoTaskType.none;
+            oFilter.TaskType = CESEnum_AutoTaskType.Unknown;
 
             switch(type)
             {
@@ -3225,9 +3225,9 @@ namespace EsWeb.Controllers
             oBKPlan.DelNum                          = delNum;
             oBKPlan.DelOld                          = delOld;
             oBKPlan.DelUnit                         = delUnit;
-            if (schedule.Cycle != CESEnum_TimeUnit.Week)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
                 schedule.Wks = "0000000";
-            if (schedule.Cycle != CESEnum_TimeUnit.Year)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuYear)
                 schedule.Months = "";
             if(schedule.TimesOneDay == 1)
             {
@@ -3239,7 +3239,7 @@ namespace EsWeb.Controllers
             if(!oRepo.Save(ref oBKPlan))
                 EchoError(oRepo);
 
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -3258,7 +3258,7 @@ namespace EsWeb.Controllers
                 if(!oRepo.Delete(oBKPlan))
                     return Api(-1,oRepo.ErrNumber + ":" + oRepo.ErrDescription);
             }
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -3352,9 +3352,9 @@ namespace EsWeb.Controllers
             oBKPlan.DelNum                          = delNum;
             oBKPlan.DelOld                          = delOld;
             oBKPlan.DelUnit                         = delUnit;
-            if (schedule.Cycle != CESEnum_TimeUnit.Week)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
                 schedule.Wks = "0000000";
-            if (schedule.Cycle != CESEnum_TimeUnit.Year)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuYear)
                 schedule.Months = "";
             if(schedule.TimesOneDay == 1)
             {
@@ -3366,7 +3366,7 @@ namespace EsWeb.Controllers
             if(!oRepo.Save(ref oBKPlan))
                 EchoError(oRepo);
 
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -3420,7 +3420,7 @@ namespace EsWeb.Controllers
                     if(!oRepo.Delete(oBKPlan))
                         EchoError(oRepo);
             }
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -3603,9 +3603,9 @@ namespace EsWeb.Controllers
 
             bool news, email, sms, sendToAdmin, sendToCreator, sendToOtherAdmin;
 
-            for (int i = (int) CESEnum_AutoTaskType.trigex; i <= (int) CESEnum_AutoTaskType.clockfill; i++)
+            for (int i = (int) CESEnum_AutoTaskType.WfDeadline; i <= (int) CESEnum_AutoTaskType.AutoFill; i++)
             {
-                if (i == (int) CESEnum_AutoTaskType.transfermsg)
+                if (i == (int) CESEnum_AutoTaskType.AppSync)
                     continue;
 
                 news = email = sms = sendToCreator = sendToOtherAdmin = false;
@@ -3750,10 +3750,10 @@ namespace EsWeb.Controllers
                 {
                     case CESEnum_OrdType.eOrderByNone:
                         break;
-                    case CESEnum_OrdType.Asc:
+                    case CESEnum_OrdType.eOrderByAsc:
                         order_by = sort + " asc";
                         break;
-                    case CESEnum_OrdType.Dec:
+                    case CESEnum_OrdType.eOrderByDesc:
                         order_by = sort + " desc";
                         break;
                 }

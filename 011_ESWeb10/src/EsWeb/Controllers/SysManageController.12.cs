@@ -79,7 +79,7 @@ namespace EsWeb.Controllers
             }
             // The clear-cache message is sent once, after the whole loop, so cached task data is
             // refreshed for all the ids together.
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -123,7 +123,7 @@ namespace EsWeb.Controllers
             task.Name = postJson.Name;
             // A schedule whose Cycle is None is stored with HasSche false, so the task can still
             // be saved and run by hand but has no timed run.
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
 
             if (!repo.Save(ref task))
@@ -131,7 +131,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion 定时任务
@@ -219,7 +219,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -254,7 +254,7 @@ namespace EsWeb.Controllers
             }
 
             task.Name = postJson.Name;
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
 
             if (!repo.Save(ref task))
@@ -262,7 +262,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion
@@ -347,7 +347,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -382,7 +382,7 @@ namespace EsWeb.Controllers
             }
 
             task.Name = postJson.Name;
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
 
             if (!repo.Save(ref task))
@@ -390,7 +390,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion
@@ -473,7 +473,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -509,7 +509,7 @@ namespace EsWeb.Controllers
             }
 
             task.Name = postJson.Name;
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
             // RtId is taken from the post on both create and update, so the target template can be
             // changed.
@@ -522,7 +522,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion
@@ -545,7 +545,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(st, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -567,7 +567,7 @@ namespace EsWeb.Controllers
             // here and return success without doing anything.
             switch (task.TaskType)
             {
-                case CESEnum_AutoTaskType.AFPlan:
+                case CESEnum_AutoTaskType.AutoFill:
                     ESAFPlanRepo ESAFPlanRepo = new ESAFPlanRepo();
                     ESAFPlanRepo.Connect(st);
                     ESAFPlan Plan=ESAFPlanRepo.GetOnePlan(id);
@@ -582,7 +582,7 @@ namespace EsWeb.Controllers
                         }
                     }
                     break;
-                case CESEnum_AutoTaskType.DataDel:
+                case CESEnum_AutoTaskType.DelData:
                     ESDelTaskRepo ESDelTaskRepo = new ESDelTaskRepo();
                     ESDelTaskRepo.Connect(st);
                     ESDelTask ESDel = null;
@@ -591,17 +591,17 @@ namespace EsWeb.Controllers
                         EchoError(ESDelTaskRepo);
                     }
                     break;
-                case CESEnum_AutoTaskType.FlowReset:
+                case CESEnum_AutoTaskType.WfDeadline:
                     break;
-                case CESEnum_AutoTaskType.FlowSynPerson:
+                case CESEnum_AutoTaskType.AppSync:
                     break;
-                case CESEnum_AutoTaskType.FlowSynWork:
+                case CESEnum_AutoTaskType.AppSync:
                     break;
-                case CESEnum_AutoTaskType.FormReminder:
+                case CESEnum_AutoTaskType.TmpRmd:
                     break;
-                case CESEnum_AutoTaskType.FormSynRelation:
+                case CESEnum_AutoTaskType.AppSync:
                     break;
-                case CESEnum_AutoTaskType.RepairRelation:
+                case CESEnum_AutoTaskType.RepairData:
                     cTmpRmdRepo cTmpRmdRepo = new cTmpRmdRepo();
                     cTmpRmdRepo.Connect(st);
                     cTmpRmd cTmpRmd = null;
@@ -611,7 +611,7 @@ namespace EsWeb.Controllers
                         EchoError(cTmpRmdRepo);
                     }
                     break;
-                case CESEnum_AutoTaskType.ResaveReport:
+                case CESEnum_AutoTaskType.Resave:
                     string rcIds = "";
                     ESResaveTaskRepo ESResaveTaskRepo = new ESResaveTaskRepo();
                     ESResaveTaskRepo.Connect(st);

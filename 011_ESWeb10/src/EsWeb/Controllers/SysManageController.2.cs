@@ -66,7 +66,7 @@ namespace EsWeb.Controllers
 
 
 
-            var idLst = from it in lst where it.BaseType == CESEnum_BaseType.Collection select it.FillStdIds.ToInt();
+            var idLst = from it in lst where it.BaseType == CESEnum_BaseType.esBaseTypeString select it.FillStdIds.ToInt();
             Dictionary<int, object> obj = new Dictionary<int, object>();
             // Only query fill settings when there are collection-type ids, so the filter never
             // gets an empty id list.
@@ -82,7 +82,7 @@ namespace EsWeb.Controllers
 
                 //获取下接拉框的列表
                 ESFillStds std = fillLst as ESFillStds;
-                foreach (var item in std.Where(it => it.BaseType == CESEnum_BaseType.FillSelect))
+                foreach (var item in std.Where(it => it.BaseType == CESEnum_BaseType.esBaseTypeString))
                 {
                     obj.Add(item.Id, CacheHelper.GetStdDdl(st, item.Id));
                 }
@@ -91,7 +91,7 @@ namespace EsWeb.Controllers
 
 
             // Properties with no fill setting found get EnumList as their fill type.
-            var lstWithValue = (from it in lst select new { Key = it.RealName_1, DisplayName = it.Name, BaseType = it.BaseType, FillStdId = it.FillStdIds, DefaultValue = "", FillStdType = dic.ContainsKey(it.FillStdIds.ToInt())?dic[it.FillStdIds.ToInt()]:CESEnum_StdType.EnumList }).ToList();
+            var lstWithValue = (from it in lst select new { Key = it.RealName_1, DisplayName = it.Name, BaseType = it.BaseType, FillStdId = it.FillStdIds, DefaultValue = "", FillStdType = dic.ContainsKey(it.FillStdIds.ToInt())?dic[it.FillStdIds.ToInt()]:CESEnum_StdType.stdDropdown }).ToList();
             var dicPropSettingValue = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
             // Only stored properties that match a department property setting are returned;
@@ -105,7 +105,7 @@ namespace EsWeb.Controllers
                     // Picture values are stored as file names and are turned into a local picture
                     // path, then into a dynamic image path for the browser; an empty result is
                     // passed on as empty.
-                    if (item.BaseType == CESEnum_BaseType.Picture && !string.IsNullOrEmpty(value))
+                    if (item.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(value))
                     {
                         //部门属性属性设置的值都是存储文件名，不存放Files目录下，在web端存储rzt目录下，因此此处不用处理。
                         // 修正为动态路径(如果要支持多 worker)
@@ -193,7 +193,7 @@ namespace EsWeb.Controllers
 
                     var onePropValue = props[k];
 
-                    if (oneSetting.BaseType == CESEnum_BaseType.Number && !string.IsNullOrEmpty(onePropValue) && !Pubfunc.IsNumeric(onePropValue))
+                    if (oneSetting.BaseType == CESEnum_BaseType.esBaseTypeNum && !string.IsNullOrEmpty(onePropValue) && !Pubfunc.IsNumeric(onePropValue))
                     {
                         //注意，这里的逻辑在保存附加项设置的时候，是没检查过的，因为Int类型不存在“必填”要求,比如吧int类型设置为必填，则此处的检查失效。
                         this.EchoError(-1, Util.FmtRes(mRm.GetString("R82797"), oneSetting.Name));
@@ -201,7 +201,7 @@ namespace EsWeb.Controllers
                     }
 
                     //属性扩展项为图片类型时
-                    if (oneSetting.BaseType == CESEnum_BaseType.Picture)
+                    if (oneSetting.BaseType == CESEnum_BaseType.esBaseTypePic)
                     {
                         //保存到Files后的名称，去掉dynamic_前缀，只存储文件名称，作为一个属性扩展项的值
                         onePropValue = string.IsNullOrEmpty(onePropValue) ? "" : Util.DeDynamicImgPath(onePropValue);
@@ -617,7 +617,7 @@ namespace EsWeb.Controllers
 
 
                         //属性为图片属性时，只保留文件名称，并且从上传的临时目录获取对应路径。
-                        if (oneProp.BaseType == CESEnum_BaseType.Picture && !string.IsNullOrEmpty(propValue))
+                        if (oneProp.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(propValue))
                         {
                             // The cell value is joined to the extraction folder as given, so a
                             // value containing ".." is resolved by the checks below rather than

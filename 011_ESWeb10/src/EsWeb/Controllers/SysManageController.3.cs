@@ -430,7 +430,7 @@ namespace EsWeb.Controllers
             int pageSize = ConvertHelper.ToInt32(Request["pageSize"]); //动态表格要显示的行数
             int deptId = ConvertHelper.ToInt32(Request["deptId"]);  //部门ID
             string sort = Request["sort"];
-            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.Asc : CESEnum_OrdType.Desc;
+            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
             string search = Request["search"];
 
@@ -556,7 +556,7 @@ namespace EsWeb.Controllers
             //判断是否分页 这种写法和pagedt不一致
             if (pageSize > 0 && pageId > 0)
             {
-                if (order == CESEnum_OrdType.Asc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     UsersList = UsersList.OrderBy(o => o.GetType().GetProperty(sort).GetValue(o, null)).ToList();
                 }
@@ -590,7 +590,7 @@ namespace EsWeb.Controllers
             int pageSize = ConvertHelper.ToInt32(Request["pageSize"]); //动态表格要显示的行数
             int deptId = ConvertHelper.ToInt32(Request["deptId"]);  //部门ID
             string sort = Request["sort"];
-            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.Asc : CESEnum_OrdType.Desc;
+            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
             string search = Request["search"];
             // Disabled users are included unless the value is exactly "false", so an empty or

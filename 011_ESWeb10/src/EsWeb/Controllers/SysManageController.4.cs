@@ -372,7 +372,7 @@ namespace EsWeb.Controllers
                 {
                     newRole.HasSuperRole = false;
                 }
-                var id = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.Role);
+                var id = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.SysIdRoleId);
                 newRole.Id = id;
                 role.SuperRoleId = newRole.Id;
                 if (!rRepo.Save(newRole))
@@ -526,7 +526,7 @@ namespace EsWeb.Controllers
                     {
                         var setting = profilesList[i];
                         var valueObj = u.AddProp.List[setting.Name];
-                        if (setting.BaseType == CESEnum_BaseType.File)
+                        if (setting.BaseType == CESEnum_BaseType.esBaseTypeLink)
                         {//文件类型，复制文件到目录中
                             if (valueObj != null && !string.IsNullOrEmpty(valueObj.ToString()) && File.Exists(valueObj.ToString().Substring(0, valueObj.ToString().LastIndexOf("."))))
                             {
@@ -541,7 +541,7 @@ namespace EsWeb.Controllers
                             }
 
                         }
-                        else if (setting.BaseType == CESEnum_BaseType.DateTime) //如果时间类型保持则替换为null
+                        else if (setting.BaseType == CESEnum_BaseType.esBaseTypeDate) //如果时间类型保持则替换为null
                         {
                             if (valueObj != null && (DateTime)valueObj == new DateTime(1899, 12, 30))
                             {

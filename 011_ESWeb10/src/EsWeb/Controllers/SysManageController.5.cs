@@ -122,7 +122,7 @@ namespace EsWeb.Controllers
                         // A File property holds a path with an extra extension. The real file is
                         // the same path with the last "." part removed; for example, "x\a.pdf.1"
                         // refers to "x\a.pdf". The cell is used only when that file exists.
-                        if (setting.BaseType == CESEnum_BaseType.File && v != null && !string.IsNullOrEmpty(v.ToString()) && File.Exists(v.ToString().Substring(0, v.ToString().LastIndexOf("."))))
+                        if (setting.BaseType == CESEnum_BaseType.esBaseTypeLink && v != null && !string.IsNullOrEmpty(v.ToString()) && File.Exists(v.ToString().Substring(0, v.ToString().LastIndexOf("."))))
                         {
                             string fileName = Path.GetFileName(v.ToString());
                             string newFile = fileDir + Path.DirectorySeparatorChar + fileName;
@@ -335,7 +335,7 @@ namespace EsWeb.Controllers
 
                 userRepo.Connect(this.thisConn.m_stateForEsCore3, app.Db);
                 var users = userRepo.GetList("", 0, -1, "", false, "", false, 0, false, true);
-                List<ESUser> list = users.Where(e=> e.UType == CESEnum_UserType.PubUser).ToList();
+                List<ESUser> list = users.Where(e=> e.UType == CESEnum_UserType.autoReg).ToList();
                 if (list == null)
                 {
                     return Api(-1, userRepo.ErrNumber + ":" + userRepo.ErrDescription);
@@ -411,7 +411,7 @@ namespace EsWeb.Controllers
                     WxAccount = dr[8].ToString(),
                     RoleNames = dr[9].ToString(),   //用于设置角色
                     LdDn = dr[10].ToString(),
-                    UType = this.mRm.GetString("R84201") == dr[10].ToString() ? CESEnum_UserType.DealUser : CESEnum_UserType.PubUser, //业务用户
+                    UType = this.mRm.GetString("R84201") == dr[10].ToString() ? CESEnum_UserType.General : CESEnum_UserType.autoReg, //业务用户
                     DeptFullName = dr[12].ToString(),
                     OrdNum = 3,
                 };

@@ -232,11 +232,11 @@ namespace EsWeb.Controllers
                 user.WxAccount = userRow[8].ToString();
                 if (mRm.GetString("R84201")==userRow[10].ToString())
                 {
-                    user.UType = CESEnum_UserType.ESReport;
+                    user.UType = CESEnum_UserType.General;
                 }
                 else
                 {
-                    user.UType = CESEnum_UserType.ESPlus;
+                    user.UType = CESEnum_UserType.General;
                 }
                 
                 var picPath = userRow[11].ToString();
@@ -297,7 +297,7 @@ namespace EsWeb.Controllers
                             {
                                 var prop = esAddPropSetting.RealName;
                                 var propValue = userRow[esAddPropSetting.Name].ToString();
-                                if (esAddPropSetting.BaseType == CESEnum_BaseType.image && !string.IsNullOrEmpty(propValue))
+                                if (esAddPropSetting.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(propValue))
                                 {
                                     propValue = extractZipPath + Path.DirectorySeparatorChar + userRow[esAddPropSetting.Name];
                                     if (!File.Exists(propValue))
@@ -462,7 +462,7 @@ namespace EsWeb.Controllers
                         }
 
 
-                        if (filter.BaseType==CESEnum_BaseType.image && !string.IsNullOrEmpty(val))
+                        if (filter.BaseType==CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(val))
                         {
                             val = md.picToLocal(val, 1);
                             if (!string.IsNullOrEmpty(val))

@@ -114,12 +114,12 @@ namespace EsWeb.Controllers
             CESType_UserManager mgr = ConvertHelper.ToJsonObj<CESType_UserManager>(Request["userMgrJson"]);
 
             oUser.UserMgr.MgrType = mgr.MgrType;
-            if (oUser.UserMgr.MgrType == CESEnum_MgrType.MGRROLE) //按角色管理人员
+            if (oUser.UserMgr.MgrType == CESEnum_MgrType.InheritFromRole) //按角色管理人员
             {
                 oUser.UserMgr.RoleId = mgr.RoleId;
                 oUser.UserMgr.DeptId = mgr.DeptId;
             }
-            else if (oUser.UserMgr.MgrType == CESEnum_MgrType.MGRUSER)    //按人员管理人员
+            else if (oUser.UserMgr.MgrType == CESEnum_MgrType.specificUser)    //按人员管理人员
             {
                 oUser.UserMgr.MgrId = mgr.MgrId;
             }                  
@@ -292,11 +292,11 @@ namespace EsWeb.Controllers
                 {
                     var strValue = !string.IsNullOrEmpty(addProp.Value) ? addProp.Value : "";
                     ESAddPropSetting setting = settings.FirstOrDefault(w => w.Name == addProp.RealName);
-                    if (setting.BaseType == CESEnum_BaseType.Number && !Pubfunc.IsNumeric(strValue))
+                    if (setting.BaseType == CESEnum_BaseType.esBaseTypeNum && !Pubfunc.IsNumeric(strValue))
                     {
                         EchoError(-1, Util.FmtRes(mRm.GetString("R82797"), setting.Name));
                     }
-                    if (setting.BaseType == CESEnum_BaseType.Image)
+                    if (setting.BaseType == CESEnum_BaseType.esBaseTypePic)
                     {
                         strValue = !string.IsNullOrEmpty(strValue) ? Util.DeDynamicImgPath(strValue) : "";
                     }

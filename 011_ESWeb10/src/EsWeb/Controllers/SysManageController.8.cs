@@ -118,22 +118,22 @@ namespace EsWeb.Controllers
                     {
                         switch (a.ObjType)
                         {
-                            case CESEnum_objType.ET_Rt:
+                            case CESEnum_objType.objRt:
                                 sObjType = mRm.GetString("R84043");
                                 break;
-                            case CESEnum_objType.ET_Qry:
+                            case CESEnum_objType.objQry:
                                 sObjType = mRm.GetString("R84047");
                                 break;
-                            case CESEnum_objType.ET_Form:
+                            case CESEnum_objType.objRt:
                                 sObjType = mRm.GetString("R84144");
                                 break;
-                            case CESEnum_objType.ET_Fn:
+                            case CESEnum_objType.objQry:
                                 sObjType = mRm.GetString("R84145");
                                 break;
-                            case CESEnum_objType.ET_Proc:
+                            case CESEnum_objType.objQry:
                                 sObjType = mRm.GetString("R84146");
                                 break;
-                            case CESEnum_objType.ET_Snapshot:
+                            case CESEnum_objType.objRt:
                                 sObjType = mRm.GetString("R84203");
                                 break;
                             default:
@@ -148,17 +148,17 @@ namespace EsWeb.Controllers
                         {
                             Type = sObjType,
                             Name = a.ObjName,
-                            C = a.ObjType == CESEnum_objType.ET_Rt ? (a.C ? "√" : "") : "-",
-                            U = a.ObjType == CESEnum_objType.ET_Rt ? (a.U ? "√" : "") : "-",
-                            D = a.ObjType == CESEnum_objType.ET_Rt ? (a.D ? "√" : "") : "-",
-                            R = (a.ObjType == CESEnum_objType.ET_Rt || a.ObjType == CESEnum_objType.ET_Qry) ? (a.R ? "√" : "") : "-",
-                            Export = (a.ObjType == CESEnum_objType.ET_Rt || a.ObjType == CESEnum_objType.ET_Qry) ? (a.Export ? "√" : "") : "-",
-                            Print = a.ObjType == CESEnum_objType.ET_Rt ? (a.Prt ? "√" : "") : "-",
-                            Lock = a.ObjType == CESEnum_objType.ET_Rt ? (a.CanLock ? "√" : "") : "-",
-                            Unlock = a.ObjType == CESEnum_objType.ET_Rt ? (a.CanUnlock ? "√" : "") : "-",
-                            SaveLocal = a.ObjType == CESEnum_objType.ET_Rt ? (a.SaveLocal ? "√" : "") : "-",
-                            WatchWfProc = a.ObjType == CESEnum_objType.ET_Rt ? (a.CanWatchWfProc ? "√" : "") : "-",
-                            CreateWord = a.ObjType == CESEnum_objType.ET_Snapshot ? (a.CreateWord ? "√" : "") : "-",
+                            C = a.ObjType == CESEnum_objType.objRt ? (a.C ? "√" : "") : "-",
+                            U = a.ObjType == CESEnum_objType.objRt ? (a.U ? "√" : "") : "-",
+                            D = a.ObjType == CESEnum_objType.objRt ? (a.D ? "√" : "") : "-",
+                            R = (a.ObjType == CESEnum_objType.objRt || a.ObjType == CESEnum_objType.objQry) ? (a.R ? "√" : "") : "-",
+                            Export = (a.ObjType == CESEnum_objType.objRt || a.ObjType == CESEnum_objType.objQry) ? (a.Export ? "√" : "") : "-",
+                            Print = a.ObjType == CESEnum_objType.objRt ? (a.Prt ? "√" : "") : "-",
+                            Lock = a.ObjType == CESEnum_objType.objRt ? (a.CanLock ? "√" : "") : "-",
+                            Unlock = a.ObjType == CESEnum_objType.objRt ? (a.CanUnlock ? "√" : "") : "-",
+                            SaveLocal = a.ObjType == CESEnum_objType.objRt ? (a.SaveLocal ? "√" : "") : "-",
+                            WatchWfProc = a.ObjType == CESEnum_objType.objRt ? (a.CanWatchWfProc ? "√" : "") : "-",
+                            CreateWord = a.ObjType == CESEnum_objType.objRt ? (a.CreateWord ? "√" : "") : "-",
                         });
                     }
                 }
@@ -303,7 +303,7 @@ namespace EsWeb.Controllers
                 setting.No = maxNo + i;
                 setting.L = domain.DataLen;
                 // Binary data types never keep a default value.
-                setting.DefaultVal = domain.BaseType == CESEnum_BaseType.ET_Binary ? "" : list[i].DefaultVal;
+                setting.DefaultVal = domain.BaseType == CESEnum_BaseType.esBaseTypePic ? "" : list[i].DefaultVal;
                 setting.StdId = list[i].StdId;
                 // Personal update rights and list visibility only apply to user properties, not
                 // department ones.
@@ -356,16 +356,16 @@ namespace EsWeb.Controllers
             int count = 0;
             // Counts only mail still waiting to be sent for the current application; the total
             // comes back through the ref count.
-            mailRepo.GetAll(new CESType_mailFilter() { state = CESEnum_mailState.MS_WaitSent }, ref count, CESEnum_mailState.MS_WaitSent, this.thisConn.m_stateForEsCore3.loginInfo.appId);
+            mailRepo.GetAll(new CESType_mailFilter() { state = CESEnum_mailState.mailWait }, ref count, CESEnum_mailState.mailWait, this.thisConn.m_stateForEsCore3.loginInfo.appId);
             ESSmsQ smsRepo = new ESSmsQ();
             smsRepo.Connect(this.thisConn.m_stateForEsCore3, "", "");
-            int smsCount = smsRepo.GetAll(CESEnum_SmState.SS_WaitSend).Count();
+            int smsCount = smsRepo.GetAll(CESEnum_SmState.smwait).Count();
             ESImQ imRepo = new ESImQ();
             imRepo.Connect(this.thisConn.m_stateForEsCore3, "", "");
             int imCount = 0;
             // The message queue count is also limited to the current application and to items
             // waiting to be sent.
-            imRepo.GetAll(new CESType_ImFilter() { State = CESEnum_ImQSendState.MQSS_WaitSend }, ref imCount, this.thisConn.m_stateForEsCore3.loginInfo.appId);
+            imRepo.GetAll(new CESType_ImFilter() { State = CESEnum_ImQSendState.notSend }, ref imCount, this.thisConn.m_stateForEsCore3.loginInfo.appId);
 
             bool isLocalHostServer = false;
             string sIp = Util.GetSetting("Host", "");
@@ -633,7 +633,7 @@ namespace EsWeb.Controllers
             int pageId = ConvertHelper.ToInt32(Request["pageId"]);
             int pageSize = ConvertHelper.ToInt32(Request["pageSize"]);
             string sort = Request["sort"];
-            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.OT_Asc : CESEnum_OrdType.OT_Desc;
+            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
             int appId = ConvertHelper.ToInt32(Request["appId"]);
             // When neither the global flag nor an explicit appId is sent, the list is limited to
@@ -674,7 +674,7 @@ namespace EsWeb.Controllers
             if (pageSize > 0 && pageId > 0)
             {
                 //切换降序排序
-                if (order == CESEnum_OrdType.OT_Asc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     // Sorts by the property whose name is sent in "sort", so the value must match
                     // one of the anonymous object's property names exactly, such as "BeginTime" or
@@ -736,7 +736,7 @@ namespace EsWeb.Controllers
             }
             // Sends the log-off message with every selected id, whichever branch ended the
             // sessions and even when the list is empty.
-            Util.SendESMsg(st, CESEnum_IMesop.IEM_userLogoff, "", selData);
+            Util.SendESMsg(st, CESEnum_IMesop.esopLogout, "", selData);
             if (global == 1)
             {
                 // Restores the shared connection state to the system database after the
@@ -757,7 +757,7 @@ namespace EsWeb.Controllers
             int state = ConvertHelper.ToInt32(Request["state"]);
             string search = Request["search"].ToLower();
             string sort = Request["sort"];
-            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.OT_Asc : CESEnum_OrdType.OT_Desc;
+            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
             int appId = ConvertHelper.ToInt32(Request["appId"]);
             if (global == 0 && appId == 0)
@@ -826,7 +826,7 @@ namespace EsWeb.Controllers
             if (pageSize > 0 && pageId > 0)
             {
                 //切换降序排序
-                if (order == CESEnum_OrdType.OT_Asc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     lst = lst.OrderBy(o => o.GetType().GetProperty(sort).GetValue(o)).ToList();
                 }

@@ -53,7 +53,7 @@ namespace EsWeb.Controllers
             var state = ConvertHelper.ToInt32(this.Request["state"]);
             var search = this.Request["search"].ToLower();
             var sort = this.Request["sort"];
-            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.CESDesc : CESEnum_OrdType.CESAsc;
+            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             if (global == 0 && targetId == 0)
@@ -108,7 +108,7 @@ namespace EsWeb.Controllers
             var total = list.Count;
             if (pageSize > 0 && pageId > 0)
             {
-                if (order == CESEnum_OrdType.CESAsc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     list = list.OrderBy(e => e.GetType().GetProperty(sort).GetValue(e, null)).ToList();
                 }
@@ -167,7 +167,7 @@ namespace EsWeb.Controllers
             }
             long errNumber = 0;
             string errDesc = "";
-            var dataSet = esSmsQ.GetAll(CESEnum_SmState.CESWaitSend);
+            var dataSet = esSmsQ.GetAll(CESEnum_SmState.smwait);
             foreach (var msg in dataSet)
             {
                 var ok = true;
@@ -246,7 +246,7 @@ namespace EsWeb.Controllers
             var search = this.Request["search"];
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var sort = this.Request["sort"];
-            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.CESDesc : CESEnum_OrdType.CESAsc;
+            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             if (global == 0 && targetId == 0)
             {
@@ -258,7 +258,7 @@ namespace EsWeb.Controllers
             var set = m_repository.GetAll(new CESType_ImFilter
             {
                 State = (CESEnum_ImQSendState)state,
-                Target = this.thisConn.m_stateForEsCore3.loginInfo.feature >= 3 ? (CESEnum_ImQTarget)target : CESEnum_ImQTarget.CESWeb0,
+                Target = this.thisConn.m_stateForEsCore3.loginInfo.feature >= 3 ? (CESEnum_ImQTarget)target : CESEnum_ImQTarget.client,
                 Content = search
             }, ref count, targetId, pageSize, pageId);
 
@@ -278,7 +278,7 @@ namespace EsWeb.Controllers
             }
             if (pageSize > 0 && pageId > 0)
             {
-                if (order == CESEnum_OrdType.CESAsc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     list = list.OrderBy(e => e.GetType().GetProperty(sort).GetValue(e, null)).ToList();
                 }
@@ -341,7 +341,7 @@ namespace EsWeb.Controllers
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             var sort = this.Request["sort"];
-            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.CESDesc : CESEnum_OrdType.CESAsc;
+            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var startDate = ConvertHelper.ToDateTime(this.Request["startDate"]);
             var endDate = ConvertHelper.ToDateTime(this.Request["endDate"]);
             if (global == 0 && targetId == 0)
@@ -369,14 +369,14 @@ namespace EsWeb.Controllers
                             PTime = taskLog.PTime.ToString("yyyy-MM-dd HH:mm:ss"),
                             Description = taskLog.TaskName,
                             AppName = taskLog.AppName,
-                            RunName = taskLog.TaskType == CESEnum_AutoTaskType.CESETDataCopy ? taskLog.TaskName.Split('_')[taskLog.TaskName.Split('_').Length - 1] : "",
+                            RunName = taskLog.TaskType == CESEnum_AutoTaskType.AutoFill ? taskLog.TaskName.Split('_')[taskLog.TaskName.Split('_').Length - 1] : "",
                             Msg = taskLog.Msg,
                             State = taskLog.State
                         });
                     }
                 }
             }
-            if (order == CESEnum_OrdType.CESAsc)
+            if (order == CESEnum_OrdType.eOrderByAsc)
             {
                 list = list.OrderBy(e => e.GetType().GetProperty(sort).GetValue(e, null)).ToList();
             }

@@ -374,11 +374,11 @@ namespace EsWeb.Controllers
                 ESSyncLdapRepo syncRepo = new ESSyncLdapRepo();
                 syncRepo.Connect(this.thisConn.m_stateForEsCore3, "", "");
                 ESSyncLdap ldap = syncRepo.GetOne();
-                if (schedule.Cycle != CESEnum_TimeUnit.天)
+                if (schedule.Cycle != CESEnum_TimeUnit.tuDay)
                 {
                     schedule.Wks = "0000000";
                 }
-                if (schedule.Cycle != CESEnum_TimeUnit.月)
+                if (schedule.Cycle != CESEnum_TimeUnit.tuMonth)
                 {
                     schedule.Months = "";
                 }
@@ -390,7 +390,7 @@ namespace EsWeb.Controllers
 
                 ldap.Schedule = schedule;
                 ldap.TaskType = (CESEnum_AutoTaskType)ConvertHelper.ToInt16(this.Request["taskType"]);
-                ldap.HasSche = (schedule.Cycle != CESEnum_TimeUnit.无);
+                ldap.HasSche = (schedule.Cycle != CESEnum_TimeUnit.tuNone);
 
                 if (config.LDEnable && ConvertHelper.ToBoolean(this.Request["syncLdap"]))//同步
                 {
@@ -400,7 +400,7 @@ namespace EsWeb.Controllers
                     }
                     if (ldap.Id > 0)
                     {
-                        Util.SendESMsg(this.thisConn.m_stateForEsCore3, CESEnum_IMesop._00023DELETE_ESSYNCLDAP);//发送消息
+                        Util.SendESMsg(this.thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone);//发送消息
                     }
                 }
                 else
@@ -413,7 +413,7 @@ namespace EsWeb.Controllers
                         }
                         if (ldap.Id > 0)
                         {
-                            Util.SendESMsg(this.thisConn.m_stateForEsCore3, CESEnum_IMesop._00023DELETE_ESSYNCLDAP);//发送消息
+                            Util.SendESMsg(this.thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone);//发送消息
                         }
                     }
                 }

@@ -62,7 +62,7 @@ namespace EsWeb.Controllers
             jo.Connect(st);
             // Computed before saving, so it reflects the picture data stored under the field's
             // current name. The client receives it as delp.
-            bool delp = f.BaseType == CESEnum_BaseType.Image && f.SpecialBaseType == CESEnum_SpecialBaseType.Picture;
+            bool delp = f.BaseType == CESEnum_BaseType.esBaseTypePic && f.SpecialBaseType == CESEnum_SpecialBaseType.pic;
             // Only image fields of the picture kind are checked. For any other field, delp stays
             // false without querying data.
             if (delp)
@@ -131,26 +131,26 @@ namespace EsWeb.Controllers
             // An expression field may refer to real fields and to other non-link attached fields.
             // Link field ids are returned separately as otherBinds. The field being edited is
             // excluded from both.
-            if (it.AttchType == CESEnum_AttchFldType.Expr)
+            if (it.AttchType == CESEnum_AttchFldType.ComputeFld)
             {
                 names.AddRange(tb.Fields.Select(f => f.Name));
-                names.AddRange(tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType != CESEnum_AttchFldType.Link).Select(f => f.Name));
-                otherBinds = tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType == CESEnum_AttchFldType.Link).Select(f => f.Id);
+                names.AddRange(tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType != CESEnum_AttchFldType.JoinFld).Select(f => f.Name));
+                otherBinds = tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType == CESEnum_AttchFldType.JoinFld).Select(f => f.Id);
             }
             else
             {
                 // A link field gets the other link fields as flds, and its own join condition is
                 // parsed back into conds. otherBinds holds the ids of non-link attached fields.
                 flds = new List<ESAttchField>();
-                flds.AddRange(tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType == CESEnum_AttchFldType.Link));
+                flds.AddRange(tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType == CESEnum_AttchFldType.JoinFld));
                 names.AddRange(tb.Fields.Select(f => f.Name));
-                names.AddRange(tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType != CESEnum_AttchFldType.Link).Select(f => f.Name));
+                names.AddRange(tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType != CESEnum_AttchFldType.JoinFld).Select(f => f.Name));
                 conds = LinkCondParam.FromXml(it.JoinCond);
-                otherBinds = tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType != CESEnum_AttchFldType.Link).Select(f => f.Id);
+                otherBinds = tb.AttchFields.Where(f => f.Id != it.Id && f.AttchType != CESEnum_AttchFldType.JoinFld).Select(f => f.Id);
             }
 
             // Fields of the SelfRef base type are listed so the client can choose among them.
-            var selfRefs = tb.Fields.Where(f => f.BaseType == CESEnum_BaseType.SelfRef).Select(f =>
+            var selfRefs = tb.Fields.Where(f => f.BaseType == CESEnum_BaseType.esBaseTypeString).Select(f =>
                 new { id = f.Id, name = f.Name });
 
             return Api(new { tableName = tb.Name, names = names, fld = it, flds = flds, conds = conds, selfRefs = selfRefs });
@@ -240,7 +240,7 @@ namespace EsWeb.Controllers
                     // A new expression field goes after every existing field. With 10 real fields
                     // and 3 attached fields it gets No 14.
                     f.No = mtb.Fields.Count + mtb.AttchFields.Count + 1;
-                    f.AttchType = CESEnum_AttchFldType.Expr;
+                    f.AttchType = CESEnum_AttchFldType.ComputeFld;
                 }
             }
             f.Name = name;
@@ -305,7 +305,7 @@ namespace EsWeb.Controllers
                     Dt = dt,
                     RtId = mtb.RtId,
                     RttId = rttId,
-                    AttchType = CESEnum_AttchFldType.Link,
+                    AttchType = CESEnum_AttchFldType.JoinFld,
                     JoinCond = joinCond,
                     Name = fp.Name,
                     AttchExpr = fp.Expr,
@@ -487,7 +487,7 @@ namespace EsWeb.Controllers
             wrepo.Connect(st);
             // The word template is looked up only when the table has a template id. isWord is true
             // only when one exists.
-            ESTmpWord wd = !String.IsNullOrEmpty(tb.RtId) ? wrepo.GetOne(tb.RtId, CESEnum_KeyName.tmpId) : null;
+            ESTmpWord wd = !String.IsNullOrEmpty(tb.RtId) ? wrepo.GetOne(tb.RtId, CESEnum_KeyName.esById) : null;
             return Api(new { name = tb.Name, fields = flds, ord = tb.SysFldOrd, isWord = wd!=null });
         }
 

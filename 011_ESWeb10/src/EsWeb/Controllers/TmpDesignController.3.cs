@@ -85,7 +85,7 @@ namespace EsWeb.Controllers
             // Links are replaced, not merged. With NoLink the list is left empty and any posted
             // links are ignored.
             attchFld.FldLinks.Clear();
-            if (attchFld.LinkType != Enum_LinkType.NoLink) {
+            if (attchFld.LinkType != Enum_LinkType.enolink) {
                 attchFld.FldLinks.AddRange(links.Select(p1 => new ESRtFldLink {
                     TabIdMe = p1.TabIdMe,
                     TabIdOth = p1.TabIdOth,
@@ -461,7 +461,7 @@ namespace EsWeb.Controllers
             }
             cTmpRepo cTmpRepo = new cTmpRepo();
             cTmpRepo.Connect(thisConn.m_stateForEsCore3, "", "");
-            cTmp QryTmp = cTmpRepo.GetOne(rtId, CESEnum_KeyName.RtNameId, false, false);
+            cTmp QryTmp = cTmpRepo.GetOne(rtId, CESEnum_KeyName.esByRt, false, false);
 
             //表格
             ESDBTables dts = new ESDBTables();
@@ -547,7 +547,7 @@ namespace EsWeb.Controllers
                 curRule.RuleType = ruleType;
             }
 
-            if (curRule.RuleType == Enum_RuleType.CaxDocQuery) {
+            if (curRule.RuleType == Enum_RuleType.eRuleCaxQry) {
                 curRule.CaxDocType = ruleFrWeb.CaxDocType;
                 // tabs must be present: a missing value makes these Select calls fail.
                 curRule.CaxDts = string.Join(",", tabs.Select(x => x.DtNameOrId));

@@ -56,7 +56,7 @@ namespace EsWeb.Controllers
 
             var tmpRepo = new cTmpRepo();
             tmpRepo.Connect(this.thisConn.m_stateForEsCore3, "", "");
-            var template = tmpRepo.GetOne(rtId, CESEnum_KeyName.Id, false, false);
+            var template = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             var dbTables = new ESDBTables();
             var dbTableRepo = new ESDBTableRepo();
             dbTableRepo.Connect(this.thisConn.m_stateForEsCore3, "", "");
@@ -118,7 +118,7 @@ namespace EsWeb.Controllers
                 eRule.RuleId = ruleId;
                 // The rule type is fixed by this action, not taken from the request. Rules stored
                 // by this action therefore always load back as WebApiRead.
-                eRule.RuleType = Enum_RuleType.WebApiRead;//为了和数据库兼容 所以使用 13
+                eRule.RuleType = Enum_RuleType.eRuleWebApiReader;//为了和数据库兼容 所以使用 13
                 eRule.RtId = rtId;
             }
 
@@ -199,7 +199,7 @@ namespace EsWeb.Controllers
             //表结构信息
             var tmpRepo = new cTmpRepo();
             tmpRepo.Connect(thisConn.m_stateForEsCore3, "", "");
-            var template = tmpRepo.GetOne(rtId, CESEnum_KeyName.Id, false, false);
+            var template = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
 
             //模型表结构数据集规则信息
             var datatableRepo = new ESRtTableRepo();
@@ -272,7 +272,7 @@ namespace EsWeb.Controllers
                 eRule.RuleId = ruleId;
                 // The type is fixed to WebApiWrite for new rules only. An existing rule keeps its
                 // stored type.
-                eRule.RuleType = Enum_RuleType.WebApiWrite;//为了和数据库兼容 14
+                eRule.RuleType = Enum_RuleType.eRuleWebApiWriter;//为了和数据库兼容 14
                 eRule.RtId = rtId;
             }
 
@@ -410,7 +410,7 @@ namespace EsWeb.Controllers
 
             var tmpRepo = new cTmpRepo();
             tmpRepo.Connect(this.thisConn.m_stateForEsCore3, "", "");
-            var template = tmpRepo.GetOne(rtId, CESEnum_KeyName.Id, false, false);
+            var template = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
 
             // dbTables is created here but never read. The resolved tables go into rule.DBTables
             // instead.

@@ -24,8 +24,8 @@ namespace EsWeb.Controllers
             string ret = "";
             switch (ruleType)
             {
-                case Enum_RuleType.QUERY:
-                case Enum_RuleType.CALCU:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleQry:
                     var rule = ConvertHelper.ToJsonObj<cRuleQry>(HttpUtility.UrlDecode(Request["rule"]));
                     // Table names and table ids are both joined in the order of tabs, so the nth
                     // name and the nth id refer to the same table.
@@ -42,55 +42,55 @@ namespace EsWeb.Controllers
                     // it may include.
                     rule.MakeDesc();
                     return rule.RuleDesc;
-                case Enum_RuleType.UPDATE:
+                case Enum_RuleType.eRuleUpd:
                     var ruleUpd = ConvertHelper.ToJsonObj<cRuleUpd>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleUpd.SetManner.MakeDesc();
 
                     ruleUpd.MakeDesc();
                     return ruleUpd.RuleDesc;
-                case Enum_RuleType.NEWCASE:
+                case Enum_RuleType.eRuleNewCase:
                     var ruleNewCase = ConvertHelper.ToJsonObj<cRuleNewCase>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleNewCase.FillManner.MakeDesc();
 
                     ruleNewCase.MakeDesc();
                     return ruleNewCase.RuleDesc;
-                case Enum_RuleType.DETAILINS:
+                case Enum_RuleType.eRuleInsDetail:
                     var ruleInsDetail = ConvertHelper.ToJsonObj<cRuleInsDetail>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleInsDetail.SetManner.MakeDesc();
 
 
                     ruleInsDetail.MakeDesc();
                     return ruleInsDetail.RuleDesc;
-                case Enum_RuleType.DETAILDEL:
+                case Enum_RuleType.eRuleDelDetail:
                     var ruleDelDetail = ConvertHelper.ToJsonObj<cRuleDelDetail>(HttpUtility.UrlDecode(Request["rule"]));
 
 
                     ruleDelDetail.MakeDesc();
                     return ruleDelDetail.RuleDesc;
-                case Enum_RuleType.GENDATAQUERY:
-                case Enum_RuleType.GENDATAUSER:
-                case Enum_RuleType.GENDATAMIX:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleUser:
+                case Enum_RuleType.eRuleUpd:
                     var ruleInsDt = ConvertHelper.ToJsonObj<cRuleInsDT>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleInsDt.SetManner.MakeDesc();
 
                     ruleInsDt.MakeDesc();
                     return ruleInsDt.RuleDesc;
-                case Enum_RuleType.DELCASE:
+                case Enum_RuleType.eRuleDelCase:
                     var ruleDelCase = ConvertHelper.ToJsonObj<cRuleDelCase>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleDelCase.MakeDesc();
 
 
                     return ruleDelCase.RuleDesc;
-                case Enum_RuleType.CASESEL:
-                case Enum_RuleType.CASEOPEN:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleNewCase:
                     break;
-                case Enum_RuleType.NEWWORD:
+                case Enum_RuleType.eRuleNewWord:
                     var ruleNewWord = ConvertHelper.ToJsonObj<cRuleNewWord>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleNewWord.FillManner.MakeDesc();
 
                     ruleNewWord.MakeDesc();
                     return ruleNewWord.RuleDesc;
-                case Enum_RuleType.WEBAPI_READER:
+                case Enum_RuleType.eRuleWebApiReader:
                     var ruleWebApiReader = ConvertHelper.ToJsonObj<cRuleWebApiReader>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleWebApiReader.Dts = string.Join(",", tabs.Select(t => t.Name));
                     ruleWebApiReader.Rela.RelaDataTables = string.Join(",", tabs.Select(t => t.DtId));
@@ -101,7 +101,7 @@ namespace EsWeb.Controllers
 
                     ruleWebApiReader.MakeDesc();
                     return ruleWebApiReader.RuleDesc;
-                case Enum_RuleType.WEBAPI_WRITER:
+                case Enum_RuleType.eRuleWebApiWriter:
                     var ruleWebApiWriter = ConvertHelper.ToJsonObj<cRuleWebApiWriter>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleWebApiWriter.Dts = string.Join(",", tabs.Select(t => t.Name));
                     ruleWebApiWriter.Rela.RelaDataTables = string.Join(",", tabs.Select(t => t.DtId));
@@ -110,10 +110,10 @@ namespace EsWeb.Controllers
 
                     ruleWebApiWriter.MakeDesc();
                     return ruleWebApiWriter.RuleDesc;
-                case Enum_RuleType.GENDATAPROC:
+                case Enum_RuleType.eRuleProcedureQry:
                     break;
-                case Enum_RuleType.CALLBIZEVENT:
-                case Enum_RuleType.CALLDBPROC:
+                case Enum_RuleType.eRuleMessage:
+                case Enum_RuleType.eRuleProcedureExec:
                     var ruleProcedure = ConvertHelper.ToJsonObj<cRuleProcedure>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleProcedure.Dts = string.Join(",", tabs.Select(t => t.Name));
                     ruleProcedure.Rela.RelaDataTables = string.Join(",", tabs.Select(t => t.DtId));
@@ -246,7 +246,7 @@ namespace EsWeb.Controllers
             var wftask = wfRepo.GetWftsUserCanOperator(rtId);
             ESBase.Userdefine.DataRepository.cTmpRepo tmpRepo = new ESBase.Userdefine.DataRepository.cTmpRepo();
             tmpRepo.Connect(thisConn.m_stateForEsCore3);
-            var tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.Name, false, false);
+            var tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esbyname, false, false);
 
             var rtTableRepo = new ESRtTableRepo();
             rtTableRepo.Connect(thisConn.m_stateForEsCore3);
@@ -254,7 +254,7 @@ namespace EsWeb.Controllers
 
             switch (ruleType)
             {
-                case Enum_RuleType.UPDATE:
+                case Enum_RuleType.eRuleUpd:
                     var ruleUpdRepo = new cRuleUpdRepo();
                     ruleUpdRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleUpd = new cRuleUpd();
@@ -279,7 +279,7 @@ namespace EsWeb.Controllers
                     // NoWf is true only when the destination table exists and some template
                     // holding it has workflow fields.
                     return Api(new { RuleUpd = ruleUpd, RuleList = new List<object>(), tmp = tmp, dtRuleNow = rts, Tasks = wftask, SetManner = new FillMannerInfo(ruleUpd.SetManner), NoWf = dataTable != null && !tableRepo.AllTmpsNotHasWf(dataTable.Name) });
-                case Enum_RuleType.NEWCASE:
+                case Enum_RuleType.eRuleNewCase:
                     var ruleNewCaseRepo = new cRuleNewCaseRepo();
                     ruleNewCaseRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleNewCase = new cRuleNewCase();
@@ -306,7 +306,7 @@ namespace EsWeb.Controllers
                         Tasks = wftask,
                         FillManner = fm
                     });
-                case Enum_RuleType.DETAILINS:
+                case Enum_RuleType.eRuleInsDetail:
                     var ruleInsDetailRepo = new cRuleInsDetailRepo();
                     ruleInsDetailRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleInsDetail = new cRuleInsDetail();
@@ -330,7 +330,7 @@ namespace EsWeb.Controllers
                         ruleInsDetail.DBTables.Add(dataTab);
                     }
                     return Api(new { RuleUpd = ruleInsDetail, RuleList = new List<object>(), tmp = tmp, dtRuleNow = rts, Tasks = wftask, SetManner = new FillMannerInfo(ruleInsDetail.SetManner), NoWf = dataTab != null && !tableRepo1.AllTmpsNotHasWf(dataTab.Name) });
-                case Enum_RuleType.DETAILDEL:
+                case Enum_RuleType.eRuleDelDetail:
                     var ruleDelDetailRepo = new cRuleDelDetailRepo();
                     ruleDelDetailRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleDelDetail = new cRuleDelDetail();
@@ -352,10 +352,10 @@ namespace EsWeb.Controllers
                         ruleDelDetail.DBTables.Add(dataTabDel);
                     }
                     return Api(new { RuleUpd = ruleDelDetail, RuleList = new List<object>(), tmp = tmp, dtRuleNow = rts, Tasks = wftask, SetManner = new object(), NoWf = dataTabDel != null && !tableRepoDel.AllTmpsNotHasWf(dataTabDel.Name) });
-                case Enum_RuleType.GENDATAQUERY:
-                case Enum_RuleType.GENDATAUSER:
-                case Enum_RuleType.GENDATAMIX:
-                case Enum_RuleType.GENDATAPROC:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleUser:
+                case Enum_RuleType.eRuleUpd:
+                case Enum_RuleType.eRuleProcedureQry:
                     var ruleInsDtRepo = new cRuleInsDTRepo();
                     ruleInsDtRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleInsDt = new cRuleInsDT();
@@ -387,19 +387,19 @@ namespace EsWeb.Controllers
                     // GENDATAPROC instead builds its table from the rule.
                     switch (ruleType)
                     {
-                        case Enum_RuleType.GENDATAQUERY:
+                        case Enum_RuleType.eRuleQry:
                             ruleInsDt.DtNameDest = mRm.GetString("R84101");
                             break;
-                        case Enum_RuleType.GENDATAUSER:
+                        case Enum_RuleType.eRuleUser:
                             ruleInsDt.DtNameDest = mRm.GetString("R84102");
                             break;
-                        case Enum_RuleType.GENDATAMIX:
+                        case Enum_RuleType.eRuleUpd:
                             ruleInsDt.DtNameDest = mRm.GetString("R84103");
                             break;
 
                     }
                     ESDBTable desTable = null;
-                    if (ruleType == Enum_RuleType.GENDATAPROC)
+                    if (ruleType == Enum_RuleType.eRuleProcedureQry)
                     {
                         desTable = ruleInsDt.MakeRuleUserTable();
                     }
@@ -424,7 +424,7 @@ namespace EsWeb.Controllers
                         Table = desTable,
                         SetManner = new FillMannerInfo(ruleInsDt.SetManner)
                     });
-                case Enum_RuleType.DELCASE:
+                case Enum_RuleType.eRuleDelCase:
                     var ruleDelCaseRepo = new cRuleDelCaseRepo();
                     ruleDelCaseRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleDelCase = new cRuleDelCase();
@@ -435,11 +435,11 @@ namespace EsWeb.Controllers
                             EchoError(ruleDelCaseRepo);
                     }
                     return Api(new { RuleUpd = ruleDelCase, RuleList = new List<object>(), tmp = tmp, dtRuleNow = rts, Tasks = wftask, SetManner = new object() });
-                case Enum_RuleType.CASESEL:
-                case Enum_RuleType.CALCU:
-                case Enum_RuleType.CASEOPEN:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleNewCase:
                     break;
-                case Enum_RuleType.NEWWORD:
+                case Enum_RuleType.eRuleNewWord:
                     var ruleNewWordRepo = new cRuleNewWordRepo();
                     ruleNewWordRepo.Connect(thisConn.m_stateForEsCore3);
                     var ruleNewWord = new cRuleNewWord();
@@ -463,8 +463,8 @@ namespace EsWeb.Controllers
                         Tasks = wftask,
                         FillManner = fm1
                     });
-                case Enum_RuleType.WEBAPI_READER:
-                case Enum_RuleType.WEBAPI_WRITER:
+                case Enum_RuleType.eRuleWebApiReader:
+                case Enum_RuleType.eRuleWebApiWriter:
                     break;
             }
             return Api();

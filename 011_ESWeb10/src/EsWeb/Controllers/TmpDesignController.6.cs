@@ -41,9 +41,9 @@ namespace EsWeb.Controllers
             List<RulesDsModel> tabs = ConvertHelper.ToJsonObj<List<RulesDsModel>>(Request["tabs"]);
             switch (ruleType)
             {
-                case Enum_RuleType.RuleUpd:
+                case Enum_RuleType.eRuleUpd:
                     {
-                        #region 公式方式：修改本表, 保存设定的公式设计方式(Enum_RuleType.RuleUpd)
+                        #region 公式方式：修改本表, 保存设定的公式设计方式(Enum_RuleType.eRuleUpd)
                                 // The rule body is URL-decoded before JSON parsing, so the client
                                 // must encode it.
                                 cRuleUpd upd = ConvertHelper.ToJsonObj<cRuleUpd>(HttpUtility.UrlDecode(Request["rule"]));
@@ -116,9 +116,9 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleNewCase:
+                case Enum_RuleType.eRuleNewCase:
                     {
-                        #region  公式方式：建新表单,  保存设定的公式设计方式(Enum_RuleType.RuleNewCase)
+                        #region  公式方式：建新表单,  保存设定的公式设计方式(Enum_RuleType.eRuleNewCase)
                         // Same flow as the update case: decode, load or create, copy fields,
                         // describe, then save.
                         cRuleNewCase newcase = ConvertHelper.ToJsonObj<cRuleNewCase>(HttpUtility.UrlDecode(Request["rule"]));
@@ -185,9 +185,9 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleInsDetail:
+                case Enum_RuleType.eRuleInsDetail:
                     {
-                        #region  公式方式：插入明细表, 保存设定的公式设计方式(Enum_RuleType.RuleInsDetail)
+                        #region  公式方式：插入明细表, 保存设定的公式设计方式(Enum_RuleType.eRuleInsDetail)
                         // Same flow as the update case, with a matcher and detail table name
                         // added.
                         cRuleInsDetail insdetail = ConvertHelper.ToJsonObj<cRuleInsDetail>(HttpUtility.UrlDecode(Request["rule"]));
@@ -247,9 +247,9 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleDelDetail:
+                case Enum_RuleType.eRuleDelDetail:
                     {
-                        #region  公式方式：删除明细表, 保存设定的公式设计方式(Enum_RuleType.RuleDelDetail)
+                        #region  公式方式：删除明细表, 保存设定的公式设计方式(Enum_RuleType.eRuleDelDetail)
                         // Same flow as the update case; a delete rule has no set assignments to
                         // copy.
                         cRuleDelDetail deldetail = ConvertHelper.ToJsonObj<cRuleDelDetail>(HttpUtility.UrlDecode(Request["rule"]));
@@ -304,12 +304,12 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleSendEmail:
-                case Enum_RuleType.RuleSendMsg:
-                case Enum_RuleType.RuleFormPrint:
-                case Enum_RuleType.XyPrint:
+                case Enum_RuleType.eRuleMail:
+                case Enum_RuleType.eRuleMessage:
+                case Enum_RuleType.eRuleQry:
+                case Enum_RuleType.eRuleQry:
                     {
-                        #region 公式方式：系统操作, 保存设定的公式设计方式(Enum_RuleType.RuleSendEmail/RuleSendMsg/RuleFormPrint/XyPrint)
+                        #region 公式方式：系统操作, 保存设定的公式设计方式(Enum_RuleType.eRuleMail/RuleSendMsg/RuleFormPrint/XyPrint)
                         // Email, message and both print types share one rule class and repository
                         // and differ only in the branches below.
                         cRuleInsDT instdata = ConvertHelper.ToJsonObj<cRuleInsDT>(HttpUtility.UrlDecode(Request["rule"]));
@@ -348,15 +348,15 @@ namespace EsWeb.Controllers
                         // Print and message rules get a fixed destination table name from the
                         // resource strings. Email instead copies UpdWhenExists and keeps whatever
                         // DtNameDest it already holds.
-                        if (ruleType == Enum_RuleType.RuleFormPrint)
+                        if (ruleType == Enum_RuleType.eRuleQry)
                         {
                             rule.DtNameDest = mRm.GetString("R84101");
                         }
-                        else if (ruleType == Enum_RuleType.XyPrint)
+                        else if (ruleType == Enum_RuleType.eRuleQry)
                         {
                             rule.DtNameDest = mRm.GetString("R84102");
                         }
-                        else if (ruleType == Enum_RuleType.RuleSendMsg)
+                        else if (ruleType == Enum_RuleType.eRuleMessage)
                         {
                             rule.DtNameDest = mRm.GetString("R84103");
                         }
@@ -366,7 +366,7 @@ namespace EsWeb.Controllers
                         }
                         // For every type except email, the destination table id is looked up from
                         // the table name set above, so the name must be set first.
-                        if (ruleType != Enum_RuleType.RuleSendEmail)
+                        if (ruleType != Enum_RuleType.eRuleMail)
                         {
                             ESDBTableRepo trepo = new ESDBTableRepo();
                             trepo.Connect(thisConn.m_stateForEsCore3);
@@ -390,7 +390,7 @@ namespace EsWeb.Controllers
                         rule.AppVBA = instdata.AppVBA;
                         rule.ExecCond = instdata.ExecCond;
                         // Only the XyPrint type saves the PDF attachment setting.
-                        if (ruleType == Enum_RuleType.XyPrint)
+                        if (ruleType == Enum_RuleType.eRuleQry)
                         {
                             rule.AttPdf = instdata.AttPdf;
                         }
@@ -411,9 +411,9 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleDelCase:
+                case Enum_RuleType.eRuleDelCase:
                     {
-                    #region  公式方式：删除表单, 保存设定的公式设计方式(Enum_RuleType.RuleDelCase)
+                    #region  公式方式：删除表单, 保存设定的公式设计方式(Enum_RuleType.eRuleDelCase)
                         // Same flow as the update case, with the destination form name copied as
                         // well.
                         cRuleDelCase deldata = ConvertHelper.ToJsonObj<cRuleDelCase>(HttpUtility.UrlDecode(Request["rule"]));
@@ -462,26 +462,26 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleDelAllAtts:
-                case Enum_RuleType.RuleMoveAtts:
-                case Enum_RuleType.WordWrite:
+                case Enum_RuleType.eRuleDelCase:
+                case Enum_RuleType.eRuleDelCase:
+                case Enum_RuleType.eRuleNewWord:
                     {
 
                         break;
                     }
-                case Enum_RuleType.WordToPdf:
+                case Enum_RuleType.eRuleNewWord:
                     {
 
                         break;
                     }
-                case Enum_RuleType.RuleFillMenu:
+                case Enum_RuleType.eRuleQry:
                     {
 
                         break;
                     }
-                case Enum_RuleType.RuleInsWord:
+                case Enum_RuleType.eRuleNewWord:
                     {
-                        #region 公式方式：添加信纸, 保存设定的公式设计方式(Enum_RuleType.RuleInsWord)
+                        #region 公式方式：添加信纸, 保存设定的公式设计方式(Enum_RuleType.eRuleNewWord)
                         // Same flow as the new-form case: the fill assignments are replaced and
                         // the quick-open flag is copied.
                         cRuleNewWord instword = ConvertHelper.ToJsonObj<cRuleNewWord>(HttpUtility.UrlDecode(Request["rule"]));
@@ -536,11 +536,11 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.RuleDelWord:
+                case Enum_RuleType.eRuleNewWord:
                     {
                         break;
                     }
-                case Enum_RuleType.RuleGenPdf:
+                case Enum_RuleType.eRuleNewWord:
                     {
 
                         break;
@@ -636,7 +636,7 @@ namespace EsWeb.Controllers
             {
                 // Integer: text that is not numeric stays null, a nonzero number is not null, and
                 // zero is not null only when zeroIsNull is false.
-                if (bt == CESEnum_BaseType.Integer)
+                if (bt == CESEnum_BaseType.esBaseTypeNum)
                 {
                     if (!Util.IsNumeric(v))
                     {
@@ -651,7 +651,7 @@ namespace EsWeb.Controllers
                         bIsNull = false;
                     }
                 }
-                else if (bt == CESEnum_BaseType.Date)
+                else if (bt == CESEnum_BaseType.esBaseTypeDate)
                 {
                     //滤掉前几列输入的“0”
                     isExcelDateFlag = true;
@@ -722,11 +722,11 @@ namespace EsWeb.Controllers
         {
             // Integer maps to int and Date maps to datetime; every other base type is stored as
             // varchar.
-            if (bt == CESEnum_BaseType.Integer)
+            if (bt == CESEnum_BaseType.esBaseTypeNum)
             {
                 return ESDataTypes.es_Int;
             }
-            if (bt == CESEnum_BaseType.Date)
+            if (bt == CESEnum_BaseType.esBaseTypeDate)
             {
                 return ESDataTypes.es_DateTime;
             }

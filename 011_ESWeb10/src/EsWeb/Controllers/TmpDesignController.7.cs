@@ -48,8 +48,8 @@ namespace EsWeb.Controllers
 
                     if (i != 0) {
                         //本表结束
-                        if (tblN != lastTbl || (lastTbl1.Style == CESEnum_TabStyle.cnsTab_Header && fld.HeadMark != lastFld.HeadMark)) {
-                            if (lastTbl1.Style != CESEnum_TabStyle.cnsTab_Header) {
+                        if (tblN != lastTbl || (lastTbl1.Style == CESEnum_TabStyle.simple && fld.HeadMark != lastFld.HeadMark)) {
+                            if (lastTbl1.Style != CESEnum_TabStyle.simple) {
                                 tbl2 = "T" + lastTbl1.Id;
                             }
                             else {
@@ -81,7 +81,7 @@ namespace EsWeb.Controllers
             // Flushes the last run, which the loop never closes. It relies on at least one
             // "a.b.c:value" entry; if none had three dot parts, tbl stays null.
             DBHelper.SetCol(ref para, "kk", kk, ESDataTypes.esString, false, null, false, x);
-            if (tbl.Style != CESEnum_TabStyle.cnsTab_Header) {
+            if (tbl.Style != CESEnum_TabStyle.simple) {
                 tbl2 = "T" + tbl.Id;
             }
             else {
@@ -186,7 +186,7 @@ namespace EsWeb.Controllers
                     // lines up with the returned columns.
                     foreach (var f in pg.FillManner) {
                         if (f.HeadMark > 0)
-                            if (f.Op == Enum_RuleFillOp.cnsOpFrmTotal)
+                            if (f.Op == Enum_RuleFillOp.esFillOpSetFormula)
                                 continue;
                         Pubfunc.f_appItemToList(f.FldName, ref myFlds, ",", false);
                     }
@@ -231,7 +231,7 @@ namespace EsWeb.Controllers
             }
 
             foreach (var fld in flds) {
-                if (fld.Style != CESEnum_TabStyle.cnsTab_Single)
+                if (fld.Style != CESEnum_TabStyle.simple)
                     continue;
 
                 if (desc2Spec) {
@@ -259,11 +259,11 @@ namespace EsWeb.Controllers
             bool isChecked;
             // Walks the notice types in enum order, from the first to the last. When feature is 0
             // or less, only cnsNTaskCanDelVerbyTask is kept. Email notices need feature 4 or more.
-            for (CESEnum_wftNoticeType ntc = CESEnum_wftNoticeType.cnsNTaskDoByMessage; ntc <= CESEnum_wftNoticeType.cnsNTaskNoticeByEmail; ntc++) {
-                if (thisConn.m_stateForEsCore3.loginInfo.feature <= 0 && ntc != CESEnum_wftNoticeType.cnsNTaskCanDelVerbyTask)
+            for (CESEnum_wftNoticeType ntc = CESEnum_wftNoticeType.Todo; ntc <= CESEnum_wftNoticeType.sms; ntc++) {
+                if (thisConn.m_stateForEsCore3.loginInfo.feature <= 0 && ntc != CESEnum_wftNoticeType.done)
                     continue;
 
-                if (thisConn.m_stateForEsCore3.loginInfo.feature < 4 && ntc == CESEnum_wftNoticeType.cnsNTaskNoticeByEmail)
+                if (thisConn.m_stateForEsCore3.loginInfo.feature < 4 && ntc == CESEnum_wftNoticeType.sms)
                     continue;
 
                 // The display name resource is found by offset from the enum value: type 0 uses

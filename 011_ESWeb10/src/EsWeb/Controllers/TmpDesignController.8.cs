@@ -131,10 +131,10 @@ namespace EsWeb.Controllers
 
             m_oRepo.Connect( thisConn.m_stateForEsCore3);
             //检测起始任务是否能驳回到
-            bool ret = m_oRepo.CheckTaskBy(wfProc, startTask, true, CESEnum_wftaskCoManner.QSHJ);
+            bool ret = m_oRepo.CheckTaskBy(wfProc, startTask, true, CESEnum_wftaskCoManner.parallel);
             if (ret)
             {
-                bool ret2 = m_oRepo.CheckTaskBy(wfProc, endTask, false, CESEnum_wftaskCoManner.UNKNOWN, CESEnum_wfTaskType.End);
+                bool ret2 = m_oRepo.CheckTaskBy(wfProc, endTask, false, CESEnum_wftaskCoManner.unknown, CESEnum_wfTaskType.TermTask);
                 if (ret2) return Api(-1, string.Format(mRm.GetString("R84110"), startName));
             }
 
@@ -349,7 +349,7 @@ namespace EsWeb.Controllers
             string rtId = Request["RtId"];
             cTmpRepo m_oRepo = new cTmpRepo();
             m_oRepo.Connect( thisConn.m_stateForEsCore3);
-            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.ID, false, false);
+            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             if (tmp == null) EchoError(m_oRepo);
 
             tmp.IfLockByExp = ConvertHelper.ToBoolean(Request["IfLockByExp"]);
@@ -395,7 +395,7 @@ namespace EsWeb.Controllers
             string rtId = Request["RtId"];
             cTmpRepo m_oRepo = new cTmpRepo();
             m_oRepo.Connect( thisConn.m_stateForEsCore3);
-            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.ID, false, false);
+            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             if (tmp == null) EchoError(m_oRepo);
 
             tmp.IfHidByExp = ConvertHelper.ToBoolean(Request["IfHidByExp"]);
@@ -424,7 +424,7 @@ namespace EsWeb.Controllers
             string rtId = Request["rtId"];
             cTmpRepo m_oRepo = new cTmpRepo();
             m_oRepo.Connect( thisConn.m_stateForEsCore3);
-            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.ID, false, false);
+            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             ESDBTables dts = new ESDBTables();
             ESDBTableRepo tableRepo = new ESDBTableRepo();
             tableRepo.Connect( thisConn.m_stateForEsCore3);
@@ -472,7 +472,7 @@ namespace EsWeb.Controllers
             string rtId = Request["rtId"];
             cTmpRepo m_oRepo = new cTmpRepo();
             m_oRepo.Connect( thisConn.m_stateForEsCore3);
-            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.ID, false, false);
+            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             ESDBTables dts = new ESDBTables();
 
             ESDBTableRepo tableRepo = new ESDBTableRepo();
@@ -579,7 +579,7 @@ namespace EsWeb.Controllers
 
             cTmpRepo m_stateForEsCore3oRepo = new cTmpRepo();
             m_stateForEsCore3oRepo.Connect( thisConn.m_stateForEsCore3);
-            cTmp tmp = m_stateForEsCore3oRepo.GetOne(rtId, CESEnum_KeyName.ID, false, false);
+            cTmp tmp = m_stateForEsCore3oRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             if (tmp == null) EchoError(m_stateForEsCore3oRepo);
 
             tmpNotice.RtName = tmp.RtName;
@@ -614,7 +614,7 @@ namespace EsWeb.Controllers
             string rtId = Request["RtId"];
             cTmpRepo m_oRepo = new cTmpRepo();
             m_oRepo.Connect( thisConn.m_stateForEsCore3);
-            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.ID, false, false);
+            cTmp tmp = m_oRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
             if (tmp == null) EchoError(m_oRepo);
 
             ESAFPlanRepo afPlanRepo = new ESAFPlanRepo();
@@ -693,17 +693,17 @@ namespace EsWeb.Controllers
             plan.FillType = autoFillPlan.FillType;
 
             //调整天周时的里面的数据
-            if (schedule.Cycle != CESEnum_TimeUnit.Week) schedule.Wks = "0000000";
-            if (schedule.Cycle != CESEnum_TimeUnit.Month) schedule.Months = "";
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek) schedule.Wks = "0000000";
+            if (schedule.Cycle != CESEnum_TimeUnit.tuMonth) schedule.Months = "";
             // One run per day forces a daily interval of one so repeat settings from the form do
             // not apply.
-            if (schedule.TimesOneDay == 1) { schedule.Interval = 1; schedule.ValUnit = CESEnum_TimeUnit.Day; }
+            if (schedule.TimesOneDay == 1) { schedule.Interval = 1; schedule.ValUnit = CESEnum_TimeUnit.tuDay; }
 
             plan.Schedule = schedule;
             if (!afPlanRepo.Save(plan)) EchoError(afPlanRepo);
 
             // Plan status is broadcast after saving so running services pick up the change.
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.AutoFillPlanStatus);
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -724,7 +724,7 @@ namespace EsWeb.Controllers
             {
                 task = new ESDelTask()
                 {
-                    TaskType = CESEnum_AutoTaskType.TmpDesignFixed,
+                    TaskType = CESEnum_AutoTaskType.Resave,
                     Schedule = new ESSchedule()
                 };
                 task.Steps.Add(new CESType_DelStep());

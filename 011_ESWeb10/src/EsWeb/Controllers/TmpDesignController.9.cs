@@ -59,15 +59,15 @@ namespace EsWeb.Controllers
             mdl1.Name = "tmp_dgn_deltask_" + RtId + "(" + tmp.RtName + ")";
             // The scheduling flag comes from the posted model's schedule, but the schedule
             // actually stored is the separate schedule parameter.
-            mdl1.HasSche = mdl.Schedule.Cycle != CESEnum_TimeUnit.untype;
+            mdl1.HasSche = mdl.Schedule.Cycle != CESEnum_TimeUnit.tuNone;
 
             //清除时间数据
-            if (schedule.Cycle != CESEnum_TimeUnit.Weeks)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
             {
                 schedule.Wks = "0000000";
             }
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Months)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuMonth)
             {
                 schedule.Months = "";
             }
@@ -84,7 +84,7 @@ namespace EsWeb.Controllers
             }
             // Tells the task service to reload its task list, so a changed schedule takes effect
             // without a restart.
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.ReloadTasks);
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -99,7 +99,7 @@ namespace EsWeb.Controllers
             // description, so the client always receives a schedule.
             if (mdl == null || mdl.Id == 0)
             {
-                mdl = new ESResaveTask { TaskType = CESEnum_AutoTaskType.rsvTasks, Schedule = new ESSchedule() };
+                mdl = new ESResaveTask { TaskType = CESEnum_AutoTaskType.Resave, Schedule = new ESSchedule() };
                 mdl.Steps.Add(new CESType_ResaveStep());
             }
             return Api(new
@@ -153,15 +153,15 @@ namespace EsWeb.Controllers
                 mdl1.Steps[0].HasCond = !string.IsNullOrWhiteSpace(sCondExp);
             }
             mdl1.Name = "tmp_dgn_resavetask_" + RtId + "(" + tmp.RtName + ")";
-            mdl1.HasSche = mdl.Schedule.Cycle != CESEnum_TimeUnit.untype;
+            mdl1.HasSche = mdl.Schedule.Cycle != CESEnum_TimeUnit.tuNone;
 
             //清除时间数据
-            if (schedule.Cycle != CESEnum_TimeUnit.Weeks)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
             {
                 schedule.Wks = "0000000";
             }
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Months)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuMonth)
             {
                 schedule.Months = "";
             }
@@ -178,7 +178,7 @@ namespace EsWeb.Controllers
                 EchoError(rep);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.ReloadTasks);
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -191,7 +191,7 @@ namespace EsWeb.Controllers
             ESInitDataTask mdl = rep.GetOneTmpDesign(RtId);
             if (mdl == null || mdl.Id == 0)
             {
-                mdl = new ESInitDataTask { TaskType = CESEnum_AutoTaskType.initDataTasks, Schedule = new ESSchedule() };
+                mdl = new ESInitDataTask { TaskType = CESEnum_AutoTaskType.InitData, Schedule = new ESSchedule() };
             }
             return Api(new
             {
@@ -244,15 +244,15 @@ namespace EsWeb.Controllers
             mdl1.RtId = RtId;
             mdl1.Name = "tmp_dgn_initdatatask_" + RtId + "(" + tmp.RtName + ")";
 
-            mdl1.HasSche = mdl.Schedule.Cycle != CESEnum_TimeUnit.untype;
+            mdl1.HasSche = mdl.Schedule.Cycle != CESEnum_TimeUnit.tuNone;
 
             //清除时间数据
-            if (schedule.Cycle != CESEnum_TimeUnit.Weeks)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
             {
                 schedule.Wks = "0000000";
             }
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Months)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuMonth)
             {
                 schedule.Months = "";
             }
@@ -267,7 +267,7 @@ namespace EsWeb.Controllers
             {
                 EchoError(rep);
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.ReloadTasks);
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -441,7 +441,7 @@ namespace EsWeb.Controllers
                 // A new reminder starts its schedule at the current time.
                 mdl.Task.Schedule.StartTime = DateTime.Now;
             }
-            mdl.Task.TaskType = CESEnum_AutoTaskType.tmpRmdTasks;
+            mdl.Task.TaskType = CESEnum_AutoTaskType.TmpRmd;
 
             return Api(new
             {
@@ -481,7 +481,7 @@ namespace EsWeb.Controllers
             }
             foreach (var rtt in rtts)
             {
-                if (rtt.Style == CESEnum_TabStyle.Single)
+                if (rtt.Style == CESEnum_TabStyle.simple)
                 {
                     foreach (var fld in rtt.Fields)
                     {
@@ -553,7 +553,7 @@ namespace EsWeb.Controllers
                 mdl1.CreUid = thisConn.m_stateForEsCore3.loginInfo.userId;
                 mdl1.CreUName = thisConn.m_stateForEsCore3.loginInfo.userName;
             }
-            mdl1.Task.TaskType = CESEnum_AutoTaskType.tmpRmdTasks;
+            mdl1.Task.TaskType = CESEnum_AutoTaskType.TmpRmd;
             mdl1.Task.Name = mdl.RmdName;
             mdl1.RmdName = mdl.RmdName;
 
@@ -629,7 +629,7 @@ namespace EsWeb.Controllers
 
             // The template is loaded with its properties so that UpdateProp writes the full
             // property set back, not just the fields copied here.
-            cTmp tmp = repTmp.GetOne(rtId, CESEnum_KeyName.RtId, false, true);
+            cTmp tmp = repTmp.GetOne(rtId, CESEnum_KeyName.esByRt, false, true);
             if (tmp == null)
             {
                 EchoError(repTmp);
@@ -779,7 +779,7 @@ namespace EsWeb.Controllers
             // Dots in the id are replaced, so the id cannot be taken as a file extension in the
             // working file name.
             string sFile = st.loginInfo.workDir + System.IO.Path.DirectorySeparatorChar + rtId.Replace(".", "_");
-            cTmp tmp = repTmp.GetOne(rtId, CESEnum_KeyName.RtId, true);
+            cTmp tmp = repTmp.GetOne(rtId, CESEnum_KeyName.esByRt, true);
             string ori_sFile = "";
             int iVersion = 1;
             if (!repTmp.CheckOut(rtId, ref ori_sFile, rtId != "", st.loginInfo.workDir, ref sFile, ref iVersion))

@@ -159,10 +159,10 @@ namespace EsWeb.Controllers
 
             var repTmp = new cTmpRepo();
             repTmp.Connect(st, "", "");
-            var newTmp = repTmp.GetOne(rtId, CESEnum_KeyName.rtId, false, true);
+            var newTmp = repTmp.GetOne(rtId, CESEnum_KeyName.esByRt, false, true);
             // The format is set on the loaded object before the sheet protection update uses it.
-            newTmp.FileFormat = CESEnum_fileFormat.excel;
-            if (!repTmp.SaveFile(rtId, tmpPath, shXml, CESEnum_fileFormat.excel)) //文件及样式数据
+            newTmp.FileFormat = CESEnum_fileFormat.xlsx;
+            if (!repTmp.SaveFile(rtId, tmpPath, shXml, CESEnum_fileFormat.xlsx)) //文件及样式数据
             {
                 EchoError(repTmp);
             }
@@ -191,7 +191,7 @@ namespace EsWeb.Controllers
             string allFmsApp = "";
             // The second-level formula pass fills allFmsApp. Its result decides below whether web
             // CSS is built, so this step must run first.
-            if (!cEsm.TmpSave(ref allFmsApp, rtId, tmpPath, shXml, dtSheet, fldRng, CESEnum_fileFormat.excel))
+            if (!cEsm.TmpSave(ref allFmsApp, rtId, tmpPath, shXml, dtSheet, fldRng, CESEnum_fileFormat.xlsx))
             {
                 EchoError(cEsm);
             }
@@ -378,10 +378,10 @@ namespace EsWeb.Controllers
 
             cTmpRepo tmpRep = new cTmpRepo();
             tmpRep.Connect(st, "", "");
-            cTmp tmp = tmpRep.GetOne(rtId, CESEnum_KeyName.rtId, false, false);
-            tmp.FileFormat = CESEnum_fileFormat.excel;
+            cTmp tmp = tmpRep.GetOne(rtId, CESEnum_KeyName.esByRt, false, false);
+            tmp.FileFormat = CESEnum_fileFormat.xlsx;
             // shXml is passed as null here, unlike the upload path, so only the file is replaced.
-            if (!tmpRep.SaveFile(rtId, tmpPath, null, CESEnum_fileFormat.excel))//文件及样式数据
+            if (!tmpRep.SaveFile(rtId, tmpPath, null, CESEnum_fileFormat.xlsx))//文件及样式数据
             {
                 EchoError(tmpRep);
             }
@@ -459,8 +459,8 @@ namespace EsWeb.Controllers
             rtTable.Required = ConvertHelper.ToBoolean(Request["Required"]);
             // ShowType 0 means List and any other value means Cross. StatisticPos 0 means bottom
             // and any other value means right.
-            rtTable.ShowType = ConvertHelper.ToInt32(Request["ShowType"]) == 0 ? CESEnum_CrossTabShowType.List : CESEnum_CrossTabShowType.Cross;
-            rtTable.StatisticPos = ConvertHelper.ToInt32(Request["StatisticPos"]) == 0 ? CESEnum_StatisticPos.bottom : CESEnum_StatisticPos.right;
+            rtTable.ShowType = ConvertHelper.ToInt32(Request["ShowType"]) == 0 ? CESEnum_CrossTabShowType.ByCol : CESEnum_CrossTabShowType.ByRowCol;
+            rtTable.StatisticPos = ConvertHelper.ToInt32(Request["StatisticPos"]) == 0 ? CESEnum_StatisticPos.BelowTable : CESEnum_StatisticPos.Leading;
             // StatisticType is cast straight from the posted integer, so an unlisted number
             // becomes an unnamed enum value.
             rtTable.StatisticType = (CESEnum_StatisticType)ConvertHelper.ToInt32(Request["StatisticType"]);
@@ -560,7 +560,7 @@ namespace EsWeb.Controllers
                     }
                     // This records fields that are currently stored as image links and are being
                     // set to an image binary type, so picture data can be checked after the save.
-                    if (dType.BaseType == CESEnum_BaseType.gsImgBin && tFld.SpecialBaseType == CESEnum_SpecialBaseType.gsImgAsLink)
+                    if (dType.BaseType == CESEnum_BaseType.esBaseTypePic && tFld.SpecialBaseType == CESEnum_SpecialBaseType.url)
                     {
                         listChangeImgFld.Add(tFld.Name);
                     }

@@ -99,7 +99,7 @@ namespace EsWeb.Controllers
 
                 cTmpRepo repo = new cTmpRepo();
                 repo.Connect(this.st);
-                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.Name);
+                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.esbyname);
                 if (tmp == null)
                     return Api(new ResponeBase(errCode.reportNotExist, errCodeDic[errCode.reportNotExist]));
 
@@ -163,7 +163,7 @@ namespace EsWeb.Controllers
                 string picLinkNoFldNames = "";
                 string linkNoFldNames = "";
                 string sRcId = "";
-                string sRcIdFldName = SqlHelper.SysFldName(CESEnum_SysFld.Code_rcId);
+                string sRcIdFldName = SqlHelper.SysFldName(CESEnum_SysFld.sysRcId);
                 // Rows from every table are merged into one record per rcId. A child-table row
                 // therefore joins the main record with the same rcId, whichever table is read
                 // first.
@@ -379,7 +379,7 @@ namespace EsWeb.Controllers
 
                 cTmpRepo repo = new cTmpRepo();
                 repo.Connect(this.st);
-                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.Name);
+                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.esbyname);
                 if (tmp == null)
                 {
                     Models.StateManager.log.log("NewCase :[109]" + errCodeDic[errCode.reportNotExist]);
@@ -446,7 +446,7 @@ namespace EsWeb.Controllers
                 if (reqData.fillerType == 0)
                 {
                     ESUser user = users.Find(o => o.Name.ToLower() == reqData.filler.ToLower());
-                    if (user == null || user.AccState == CESEnum_UserState.DisableLogin)
+                    if (user == null || user.AccState == CESEnum_UserState.locked)
                     {
                         Models.StateManager.log.log("NewCase :" + string.Format(Util.GetString(Resources.res.ResourceManager, "R84724", "填报人 {0} 不存在或已停用"), reqData.filler));
                         return Api(new ResponeBase(string.Format(Util.GetString(Resources.res.ResourceManager, "R84724", "填报人 {0} 不存在或已停用"), reqData.filler)));
@@ -500,11 +500,11 @@ namespace EsWeb.Controllers
                                 // value.
                                 if (!string.IsNullOrEmpty(fld.fileName))
                                 {
-                                    if (rtField.BaseType == CESEnum_BaseType.BasePic)
+                                    if (rtField.BaseType == CESEnum_BaseType.esBaseTypePic)
                                     {
                                         picCount += 1;
                                     }
-                                    else if (rtField.BaseType == CESEnum_BaseType.BaseAttachment)
+                                    else if (rtField.BaseType == CESEnum_BaseType.esBaseTypeLink)
                                     {
                                         attachCount += 1;
                                     }
@@ -530,7 +530,7 @@ namespace EsWeb.Controllers
                     // comma-separated. The save loop below must consume them in the same order and
                     // under the same condition used to count them, or the index will run past the
                     // array.
-                    string picNosStr = DBHelper.GetSysId_s(this.st, CESEnum_SysId.BasePic, picCount);
+                    string picNosStr = DBHelper.GetSysId_s(this.st, CESEnum_SysId.SysIdPicNo, picCount);
                     picNos = picNosStr.Split(',');
                 }
 
@@ -538,7 +538,7 @@ namespace EsWeb.Controllers
                 {
                     // Attachment numbers are reserved separately from picture numbers, with their
                     // own index.
-                    string attachNosStr = DBHelper.GetSysId_s(this.st, CESEnum_SysId.BaseAttachment, attachCount);
+                    string attachNosStr = DBHelper.GetSysId_s(this.st, CESEnum_SysId.SysIdLinkNo, attachCount);
                     attachNos = attachNosStr.Split(',');
                 }
                 
@@ -579,7 +579,7 @@ namespace EsWeb.Controllers
                             {
                                 ESRtField rtField = rtTable.Fields.Item(fld.fldName);
                                 string v = "";//默认值
-                                if (rtField.BaseType == CESEnum_BaseType.BasePic)
+                                if (rtField.BaseType == CESEnum_BaseType.esBaseTypePic)
                                 {
                                     if (!string.IsNullOrEmpty(fld.fileName))
                                     {
@@ -591,7 +591,7 @@ namespace EsWeb.Controllers
                                         picIndex += 1;
                                     }
                                 }
-                                else if (rtField.BaseType == CESEnum_BaseType.BaseAttachment)
+                                else if (rtField.BaseType == CESEnum_BaseType.esBaseTypeLink)
                                 {
                                     if (!string.IsNullOrEmpty(fld.fileName))
                                     {
@@ -624,10 +624,10 @@ namespace EsWeb.Controllers
                                 values.Add(v);
 
                                 //填报人来自主表字段时，按字段值查找填报人
-                                if (reqData.fillerType == 1 && rtTable.Style == CESEnum_TabStyle.Main && reqData.filler == $"{dt.dtName}.{fld.fldName}")
+                                if (reqData.fillerType == 1 && rtTable.Style == CESEnum_TabStyle.unknown && reqData.filler == $"{dt.dtName}.{fld.fldName}")
                                 {
                                     ESUser user = users.Find(o => o.Name.ToLower() == v.ToLower());
-                                    if (user == null || user.AccState == CESEnum_UserState.DisableLogin)
+                                    if (user == null || user.AccState == CESEnum_UserState.locked)
                                     {
                                         // A bad filler is only recorded. The record is still saved
                                         // below, with filler left at 0.
@@ -678,8 +678,8 @@ namespace EsWeb.Controllers
                                     // 1 marks a picture and 2 an attachment. Only fields of those
                                     // two types can have a picLinkNo, so no other type reaches
                                     // here.
-                                    picOrLink.iType = rtField.BaseType == CESEnum_BaseType.BasePic ? 1 : 2;
-                                    picOrLink.isMulti = rtField.SpecialBaseType == CESEnum_SpecialBaseType.EsDb_RichText_Multi;
+                                    picOrLink.iType = rtField.BaseType == CESEnum_BaseType.esBaseTypePic ? 1 : 2;
+                                    picOrLink.isMulti = rtField.SpecialBaseType == CESEnum_SpecialBaseType.str;
 
                                     // Files are grouped by table name, ignoring case, so all files
                                     // for one table are inserted together.
@@ -748,7 +748,7 @@ namespace EsWeb.Controllers
 
                 cTmpRepo repo = new cTmpRepo();
                 repo.Connect(this.st);
-                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.Name);
+                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.esbyname);
                 if (tmp == null)
                     return Api(new ResponeBase(errCode.reportNotExist, errCodeDic[errCode.reportNotExist]));
 
@@ -831,7 +831,7 @@ namespace EsWeb.Controllers
 
                     // The matching rows are read from the first table of the report with paging
                     // set to 0, so every matching case is collected.
-                    IESRecordset rs = _getdata.GetData(tmp.RtId, rtTables, rtTables.Item(0).Name, ref totle, ref strErr, userOption, 0, 0, 0, "", s, fields, "", "", CESEnum_OrdType.otAsc);
+                    IESRecordset rs = _getdata.GetData(tmp.RtId, rtTables, rtTables.Item(0).Name, ref totle, ref strErr, userOption, 0, 0, 0, "", s, fields, "", "", CESEnum_OrdType.eOrderByAsc);
                     using (rs)
                     {
                         while(!rs.eof)
@@ -892,7 +892,7 @@ namespace EsWeb.Controllers
 
                 cTmpRepo repo = new cTmpRepo();
                 repo.Connect(this.st);
-                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.Name);
+                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.esbyname);
                 if (tmp == null)
                     return Api(new ResponeBase(errCode.reportNotExist, errCodeDic[errCode.reportNotExist]));
 
@@ -942,11 +942,11 @@ namespace EsWeb.Controllers
 
                                 if (!string.IsNullOrEmpty(fld.fileName))
                                 {
-                                    if (rtField.BaseType == CESEnum_BaseType.BasePic)
+                                    if (rtField.BaseType == CESEnum_BaseType.esBaseTypePic)
                                     {
                                         picCount += 1;
                                     }
-                                    else if (rtField.BaseType == CESEnum_BaseType.BaseAttachment)
+                                    else if (rtField.BaseType == CESEnum_BaseType.esBaseTypeLink)
                                     {
                                         attachCount += 1;
                                     }
@@ -966,13 +966,13 @@ namespace EsWeb.Controllers
                 int attachIndex = 0;
                 if (picCount > 0)
                 {
-                    string picNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.BasePic, picCount);
+                    string picNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.SysIdPicNo, picCount);
 
                     picNos = picNosStr.Split(',');
                 }
                 if (attachCount > 0)
                 {
-                    string attachNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.BaseAttachment, attachCount);
+                    string attachNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.SysIdLinkNo, attachCount);
 
                     attachNos = attachNosStr.Split(',');
                 }
@@ -1013,7 +1013,7 @@ namespace EsWeb.Controllers
                                 {
                                     ESRtField rtField = rtTable.Fields.Item(fld.fldName);
                                     string v = "";//默认值
-                                    if (rtField.BaseType == CESEnum_BaseType.BasePic)
+                                    if (rtField.BaseType == CESEnum_BaseType.esBaseTypePic)
                                     {
                                         if (!string.IsNullOrEmpty(fld.fileName))
                                         {
@@ -1022,7 +1022,7 @@ namespace EsWeb.Controllers
                                             picIndex += 1;
                                         }
                                     }
-                                    else if (rtField.BaseType == CESEnum_BaseType.BaseAttachment)
+                                    else if (rtField.BaseType == CESEnum_BaseType.esBaseTypeLink)
                                     {
                                         if (!string.IsNullOrEmpty(fld.fileName))
                                         {
@@ -1078,8 +1078,8 @@ namespace EsWeb.Controllers
                                     picOrLink.rtfId = rtField.Id;
                                     picOrLink.rtfName = rtField.Name;
                                     picOrLink.sh = rtField.SheetId;
-                                    picOrLink.iType = rtField.BaseType == CESEnum_BaseType.BasePic ? 1 : 2;
-                                    picOrLink.isMulti = rtField.SpecialBaseType == CESEnum_SpecialBaseType.EsDb_RichText_Multi;
+                                    picOrLink.iType = rtField.BaseType == CESEnum_BaseType.esBaseTypePic ? 1 : 2;
+                                    picOrLink.isMulti = rtField.SpecialBaseType == CESEnum_SpecialBaseType.str;
 
                                     if (!bulkPicOrLink.ContainsKey(dt.dtName))
                                     {
@@ -1261,7 +1261,7 @@ namespace EsWeb.Controllers
                 // Users are looked up by login, so the login cannot be changed through this call.
                 // A failed lookup returns the repository's error text, not an invalid-parameter
                 // code.
-                ESUser user = repo.GetOne(reqData.userLogin,CESEnum_KeyName.Login);
+                ESUser user = repo.GetOne(reqData.userLogin,CESEnum_KeyName.esbylogin);
                 if (user == null)
                     return Api(new ResponeBase(repo.ErrDescription));
 
@@ -1306,7 +1306,7 @@ namespace EsWeb.Controllers
 
                 ESUserRepo repo = new ESUserRepo();
                 repo.Connect(this.st);
-                ESUser user = repo.GetOne(reqData.userLogin, CESEnum_KeyName.Login);
+                ESUser user = repo.GetOne(reqData.userLogin, CESEnum_KeyName.esbylogin);
                 if (user == null)
                     return Api(new ResponeBase(repo.ErrDescription));
               
@@ -1342,14 +1342,14 @@ namespace EsWeb.Controllers
 
                 ESUserRepo repo = new ESUserRepo();
                 repo.Connect(this.st);
-                ESUser user = repo.GetOne(reqData.userLogin, CESEnum_KeyName.Login);
+                ESUser user = repo.GetOne(reqData.userLogin, CESEnum_KeyName.esbylogin);
                 if (user == null)
                     return Api(new ResponeBase(repo.ErrDescription));
 
                 #endregion
 
                 //调用ESDesktop系统的repo停用用户
-                if (!repo.UpdateUserState(user.Id.ToString(), CESEnum_UserState.DisableLogin))
+                if (!repo.UpdateUserState(user.Id.ToString(), CESEnum_UserState.locked))
                 {
                     return Api(new ResponeBase(repo.ErrDescription));
                 }
@@ -1378,14 +1378,14 @@ namespace EsWeb.Controllers
 
                 ESUserRepo repo = new ESUserRepo();
                 repo.Connect(this.st);
-                ESUser user = repo.GetOne(reqData.userLogin, CESEnum_KeyName.Login);
+                ESUser user = repo.GetOne(reqData.userLogin, CESEnum_KeyName.esbylogin);
                 if (user == null)
                     return Api(new ResponeBase(repo.ErrDescription));
 
                 #endregion
 
                 //调用ESDesktop系统的repo启用用户
-                if (!repo.UpdateUserState(user.Id.ToString(), CESEnum_UserState.None))
+                if (!repo.UpdateUserState(user.Id.ToString(), CESEnum_UserState.normal))
                 {
                     return Api(new ResponeBase(repo.ErrDescription));
                 }
@@ -1416,7 +1416,7 @@ namespace EsWeb.Controllers
 
                 cTmpRepo repo = new cTmpRepo();
                 repo.Connect(this.st);
-                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.Name);
+                cTmp tmp = repo.GetOne(reqData.rtName, CESEnum_KeyName.esbyname);
                 //检查报表是否存在
                 if (tmp == null)
                     return Api(new ResponeBase(errCode.reportNotExist, errCodeDic[errCode.reportNotExist]));
@@ -1484,11 +1484,11 @@ namespace EsWeb.Controllers
                         // type decides whether it is counted.
                         if (!string.IsNullOrEmpty(attr.fileName))
                         {
-                            if (rtField.BaseType == CESEnum_BaseType.BasePic)
+                            if (rtField.BaseType == CESEnum_BaseType.esBaseTypePic)
                             {
                                 picCount += 1;
                             }
-                            else if (rtField.BaseType == CESEnum_BaseType.BaseAttachment)
+                            else if (rtField.BaseType == CESEnum_BaseType.esBaseTypeLink)
                             {
                                 attachCount += 1;
                             }
@@ -1506,13 +1506,13 @@ namespace EsWeb.Controllers
 
                         if (picCount > 0)
                         {
-                            string picNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.BasePic, picCount);
+                            string picNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.SysIdPicNo, picCount);
                             picNos = picNosStr.Split(',');
                         }
 
                         if (attachCount > 0)
                         {
-                            string attachNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.BaseAttachment, attachCount);
+                            string attachNosStr = DBHelper.GetSysId_s(st, CESEnum_SysId.SysIdLinkNo, attachCount);
                             attachNos = attachNosStr.Split(',');
                         }
 
@@ -1529,7 +1529,7 @@ namespace EsWeb.Controllers
                             // row 3 gives "57-3". The import uses it to place the number in the
                             // right cell.
                             string key = $"{rtField.Id}-{attr.rn}";
-                            if (rtField.BaseType == CESEnum_BaseType.BasePic)
+                            if (rtField.BaseType == CESEnum_BaseType.esBaseTypePic)
                             {
                                 if (!string.IsNullOrEmpty(attr.fileName))
                                 {
@@ -1538,7 +1538,7 @@ namespace EsWeb.Controllers
                                     picIndex += 1;
                                 }
                             }
-                            else if (rtField.BaseType == CESEnum_BaseType.BaseAttachment)
+                            else if (rtField.BaseType == CESEnum_BaseType.esBaseTypeLink)
                             {
                                 if (!string.IsNullOrEmpty(attr.fileName))
                                 {
@@ -1606,8 +1606,8 @@ namespace EsWeb.Controllers
                             picOrLink.rtfId = rtField.Id;
                             picOrLink.rtfName = rtField.Name;
                             picOrLink.sh = rtField.SheetId;
-                            picOrLink.iType = rtField.BaseType == CESEnum_BaseType.BasePic ? 1 : 2;
-                            picOrLink.isMulti = rtField.SpecialBaseType == CESEnum_SpecialBaseType.EsDb_RichText_Multi;
+                            picOrLink.iType = rtField.BaseType == CESEnum_BaseType.esBaseTypePic ? 1 : 2;
+                            picOrLink.isMulti = rtField.SpecialBaseType == CESEnum_SpecialBaseType.str;
 
                             if (!bulkPicOrLink.ContainsKey(attr.dtName))
                             {
@@ -1865,8 +1865,8 @@ namespace EsWeb.Controllers
                     // Columns are shown under their alias when one is set, otherwise under their
                     // name. Two query fields with the same name, ignoring case, make this throw.
                     var fldNameList = fld.ToDictionary(t => t.FldName, t => string.IsNullOrEmpty(t.Alias) ? t.FldName : t.Alias, StringComparer.OrdinalIgnoreCase);
-                    var extFldNameList = fld.Where(t => t.BaseType == CESEnum_BaseType.BasePic).Select(t => t.FldName).ToList();//图片字段
-                    var extAndFileFldNameList = fld.Where(t => t.BaseType == CESEnum_BaseType.BaseAttachment).Select(t => t.FldName).ToList();//附件字段
+                    var extFldNameList = fld.Where(t => t.BaseType == CESEnum_BaseType.esBaseTypePic).Select(t => t.FldName).ToList();//图片字段
+                    var extAndFileFldNameList = fld.Where(t => t.BaseType == CESEnum_BaseType.esBaseTypeLink).Select(t => t.FldName).ToList();//附件字段
                     if (!retValue)//若是子表
                     {
                         datag.Add(dtName, new Dictionary<string, List<ResponeQryData._data>>(StringComparer.OrdinalIgnoreCase));//每个子表的记录放到一起 
@@ -2117,7 +2117,7 @@ namespace EsWeb.Controllers
                 repo.Connect(this.st);
                 // An unknown login returns the repository's error text, not an invalid-parameter
                 // code.
-                ESUser1 user = repo.GetOne(reqData.loginName, CESEnum_KeyName.Login);
+                ESUser1 user = repo.GetOne(reqData.loginName, CESEnum_KeyName.esbylogin);
                 if (user == null)
                     return Api(new ResponeBase(repo.ErrDescription));
 

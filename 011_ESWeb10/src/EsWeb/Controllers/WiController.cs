@@ -29,25 +29,25 @@ namespace EsWeb.Controllers
         [HttpGet]
         public ApiResult GetWiMenus(int bId = 0)
         {
-            if(thisConn.m_oUserOption.ShowDoneWi == CESEnum_ShowDoneWi.NoShow && !thisConn.m_oUserOption.ShowTodo)
+            if(thisConn.m_oUserOption.ShowDoneWi == CESEnum_ShowDoneWi.none && !thisConn.m_oUserOption.ShowTodo)
                 return Api();
 
             var menuTodo = new MenuItem();
             var menuDone = new MenuItem();
             string strWftIds = "";
-            CESEnum_wiState state = CESEnum_wiState.Todo_Done;
-            if (thisConn.m_oUserOption.ShowTodo && thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.NoShow)
+            CESEnum_wiState state = CESEnum_wiState.wiState_Any;
+            if (thisConn.m_oUserOption.ShowTodo && thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.none)
             {
-                state = CESEnum_wiState.Todo_Done;
+                state = CESEnum_wiState.wiState_Any;
             }
             else if (thisConn.m_oUserOption.ShowTodo)
             {
-                state = CESEnum_wiState.Todo;
+                state = CESEnum_wiState.wiState_Open;
                 menuDone.Children = null;
             }
-            else if (thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.NoShow)
+            else if (thisConn.m_oUserOption.ShowDoneWi != CESEnum_ShowDoneWi.none)
             {
-                state = CESEnum_wiState.Done;
+                state = CESEnum_wiState.wiState_Com;
                 menuTodo.Children = null;
             }
                 
@@ -228,7 +228,7 @@ namespace EsWeb.Controllers
         {
             var repo = new cMenuRepo();
             repo.Connect(st);
-            cMenus menus = repo.GetWiTree(UserId, CESEnum_wiState.Todo, st.loginInfo.agentId, 0, "", "", bId) ;
+            cMenus menus = repo.GetWiTree(UserId, CESEnum_wiState.wiState_Open, st.loginInfo.agentId, 0, "", "", bId) ;
             if (repo.ErrNumber != 0)
             {
                 EchoError(repo);
@@ -275,7 +275,7 @@ namespace EsWeb.Controllers
                 string sFld = Util.GetShowField(thisConn.m_oUserOption, "workings", "");
                 var wiRepo = new cWorkItemRepo();
                 wiRepo.Connect(st);
-                dt = Util.ToDataTable(wiRepo.GetList(UserId, CESEnum_wiState.Todo, ref len, ref sort, size, page, sFld, (CESEnum_OrdType)order, "", kw.ToKeywordFilter(), thisConn.replacerId, bid, "", thisConn.m_oUserOption, false));
+                dt = Util.ToDataTable(wiRepo.GetList(UserId, CESEnum_wiState.wiState_Open, ref len, ref sort, size, page, sFld, (CESEnum_OrdType)order, "", kw.ToKeywordFilter(), thisConn.replacerId, bid, "", thisConn.m_oUserOption, false));
             }
             else
             {
@@ -315,7 +315,7 @@ namespace EsWeb.Controllers
                 var table = tables[0];
                 // A cross table that shows rows without totals is pivoted on the server after
                 // loading.
-                bool crossTbl = (table.Style == CESEnum_TabStyle.CrossTable) && (table.ShowType == CESEnum_CrossTabShowType.RowsNoTotal);
+                bool crossTbl = (table.Style == CESEnum_TabStyle.cross) && (table.ShowType == CESEnum_CrossTabShowType.ByCol);
                 if(crossTbl)
                 {
                     // Cross tables are loaded unpaged (size 0) and unsorted, because pivoting
@@ -374,7 +374,7 @@ namespace EsWeb.Controllers
             string newLatestWiIds = "";
             // Loads the current user's running items. The count and id list go into the response,
             // and newLatestWiIds is not used.
-            var rs =repo.GetList(st.loginInfo.userId, CESEnum_wiState.Doing, ref count, ref newLatestWiIds);
+            var rs =repo.GetList(st.loginInfo.userId, CESEnum_wiState.wiState_Open, ref count, ref newLatestWiIds);
             if (rs == null)
             {
                 EchoError(repo);
@@ -435,7 +435,7 @@ namespace EsWeb.Controllers
                 string sFld = Util.GetShowField(thisConn.m_oUserOption, "works", "");
                 var wiRepo = new cWorkItemRepo();
                 wiRepo.Connect(st);
-                dt = Util.ToDataTable(wiRepo.GetList(UserId, CESEnum_wiState.Done, ref len, ref sort, size, page, sFld, (CESEnum_OrdType)order, "", kw.ToKeywordFilter(), thisConn.replacerId, bid, "", thisConn.m_oUserOption,st.loginInfo.isProcessAdmin));
+                dt = Util.ToDataTable(wiRepo.GetList(UserId, CESEnum_wiState.wiState_Com, ref len, ref sort, size, page, sFld, (CESEnum_OrdType)order, "", kw.ToKeywordFilter(), thisConn.replacerId, bid, "", thisConn.m_oUserOption,st.loginInfo.isProcessAdmin));
             }
             else
             {
@@ -465,7 +465,7 @@ namespace EsWeb.Controllers
                 string noSearch = "";
                 tables.HasSpecialFld(ref hasStatistic, ref hasNoAutoRowNum, ref specialFld, ref noSearch, ref specialFld, ref noSearch, ref specialFld);
                 var table = tables[0];
-                bool crossTbl = (table.Style == CESEnum_TabStyle.CrossTable) && (table.ShowType == CESEnum_CrossTabShowType.RowsNoTotal);
+                bool crossTbl = (table.Style == CESEnum_TabStyle.cross) && (table.ShowType == CESEnum_CrossTabShowType.ByCol);
                 if (crossTbl)
                 {
                     size = 0;
@@ -526,7 +526,7 @@ namespace EsWeb.Controllers
             int totalCount = 0;
             // Running items are always the plain work-item list; rtId and tId are taken but not
             // used.
-            DataTable dt = Util.ToDataTable(wiRepo.GetList(UserId, CESEnum_wiState.Doing, ref totalCount, ref sort, size, page, sFld, (CESEnum_OrdType)order, "", kw.ToKeywordFilter(), thisConn.replacerId,bid,"",thisConn.m_oUserOption, false));
+            DataTable dt = Util.ToDataTable(wiRepo.GetList(UserId, CESEnum_wiState.wiState_Open, ref totalCount, ref sort, size, page, sFld, (CESEnum_OrdType)order, "", kw.ToKeywordFilter(), thisConn.replacerId,bid,"",thisConn.m_oUserOption, false));
             return Api(Util.MakeDataPage(dt, page, size, totalCount));
         }
 
@@ -1029,8 +1029,8 @@ namespace EsWeb.Controllers
             object oProp = new
             {
                 std.NoPage,
-                hasGrp=(std.GrpType == CESEnum_ListGrpType.GrpByFld),
-                hasTree=(std.GrpType == CESEnum_ListGrpType.GrpByTree),
+                hasGrp=(std.GrpType == CESEnum_ListGrpType.GrpSelf),
+                hasTree=(std.GrpType == CESEnum_ListGrpType.GrpSelf),
                 std.RepeatSel,
                 std.QryType,
                 thumbShowInGrid=std.ThumbShowInGrid,
@@ -1127,7 +1127,7 @@ namespace EsWeb.Controllers
                 oResult = Util.Mixin(oResult, new { grpTree = Util.MakeTree(dtGrp) });
                 
             }
-            else if(std.GrpType == CESEnum_ListGrpType.GrpByTree)
+            else if(std.GrpType == CESEnum_ListGrpType.GrpSelf)
             {
                 // Tree grouping uses the first field that has a tree; one is assumed to exist.
                 var fld = std.GetStdFlds().Where(f => f.TreeId != 0).FirstOrDefault();
@@ -1140,7 +1140,7 @@ namespace EsWeb.Controllers
                 {
                     EchoError(listRepo);
                 }
-                oResult = Util.Mixin(oResult, new { treeData = CreateTreeFromLocal(str.Id), fldId = fld.FldId, leafOnly = str.LeafOnly, onlyChoseLeaf = (str.Style == CESEnum_TreeStyle.ChoseLeafOnly) || (fld.TreeFldId == 0) });
+                oResult = Util.Mixin(oResult, new { treeData = CreateTreeFromLocal(str.Id), fldId = fld.FldId, leafOnly = str.LeafOnly, onlyChoseLeaf = (str.Style == CESEnum_TreeStyle.keylens) || (fld.TreeFldId == 0) });
             }
 
             return Api(Util.Mixin(oResult, new { propName = std.Name, prop = oProp }));
@@ -1381,22 +1381,22 @@ namespace EsWeb.Controllers
                 if (t == null || t.Hidden)
                     continue;
 
-                if (t.Style != CESEnum_TabStyle.Form)
+                if (t.Style != CESEnum_TabStyle.simple)
                     continue;
 
                 var fld = t.Fields.Find(it => it.Id == f.RtfId);
                 // Identity fields and custom standard types are never editable here.
-                if (fld == null || fld.IsIdentity || fld.StdType == CESEnum_StdType.Custom)//系统字段、自定义类别泪啊型不允许在此修改
+                if (fld == null || fld.IsIdentity || fld.StdType == CESEnum_StdType.unknown)//系统字段、自定义类别泪啊型不允许在此修改
                     continue;
 
                 string val = "";
-                if ((fld.StdType == CESEnum_StdType.SysVariable))
+                if ((fld.StdType == CESEnum_StdType.stdSysvar))
                     val = GetSysVar(fld.StdId).ToString();
                 // Each static standard's data is loaded once and shared by every field that uses
                 // it.
-                if ((fld.StdType == CESEnum_StdType.Static) && !loadData.ContainsKey(fld.StdId))
+                if ((fld.StdType == CESEnum_StdType.unknown) && !loadData.ContainsKey(fld.StdId))
                 {
-                    loadData.Add(fld.StdId, ExecStd(CESEnum_StdType.Static, fld.StdId).data);
+                    loadData.Add(fld.StdId, ExecStd(CESEnum_StdType.unknown, fld.StdId).data);
                 }
 
                 data.Add(new InputFldParam

@@ -9,9 +9,6 @@ namespace EsWeb.Models
         ByRow = 2,     //  按行表格
         ByCol = 3,     //  按列表格
         Cross = 4,     //交叉表格
-        // Other spellings of these members in the web site (EsWeb).
-        Downward = ByRow,
-        Rightward = ByCol,
     }
 
     

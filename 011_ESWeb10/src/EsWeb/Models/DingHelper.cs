@@ -772,7 +772,7 @@ namespace EsWeb.Models
             string errmsg = jo["errmsg"].ToString();
             if (errcode != 0)
             {
-                SetErr(errmsg, errcode, CESEnum_ErrType.db);
+                SetErr(errmsg, errcode, CESEnum_ErrType.DBErr);
                 return false;
             }
 

@@ -71,7 +71,7 @@ namespace EsWeb.Models
                     // of the result entirely.
                     if (user.mobile != "")
                     {
-                        var o = this.m_oRepository.GetOne(user.mobile, CESEnum_UserFilterType.PHONE);
+                        var o = this.m_oRepository.GetOne(user.mobile, CESEnum_UserFilterType.mobilePhone);
                         // A non-empty Login means a system user was found. That user's WeChat id
                         // is then saved, which persists the association.
                         if (o.Login != "")
@@ -103,7 +103,7 @@ namespace EsWeb.Models
                         oAssUser.Phone = user.mobile;
                         if (user.mobile != "")
                         {
-                            var o = this.m_oRepository.GetOne(user.mobile, CESEnum_UserFilterType.PHONE);
+                            var o = this.m_oRepository.GetOne(user.mobile, CESEnum_UserFilterType.mobilePhone);
                             // This mirrors the WeChat branch but stores the DingTalk user id.
                             if (o.Login != "")
                             {

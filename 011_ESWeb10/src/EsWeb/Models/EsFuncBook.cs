@@ -214,7 +214,7 @@ namespace EsWeb.Models
                         StdId = f.StdId,
                         StdType = f.StdType,
                         fldAliasOrName = f.Name,
-                        ShowType = Enum_MbInventoryItemAdvShowType.Nomal,
+                        ShowType = Enum_MbInventoryItemAdvShowType.isField,
                         DataType = f.DataType,
                         SwitchOpt = "",
                         TAOpt = "",
@@ -230,7 +230,7 @@ namespace EsWeb.Models
                     TabId = oESRtTable.Id,
                     Items = items,
                     ColNumEachNum = 1,
-                    FldTitlePos = Enum_RangeFldTitlePos.Left,
+                    FldTitlePos = Enum_RangeFldTitlePos.left,
                     FstRowLabel = 0,
                     DftState = 0,
                     LeftFixColNum = 0,
@@ -253,19 +253,19 @@ namespace EsWeb.Models
             if (tId != 0)
             {
                 //根据交互对象查找模板设置
-                oScene = repo.GetOne(rtId, Enum_ScenarioType.Personal, tId);
+                oScene = repo.GetOne(rtId, Enum_ScenarioType.Default, tId);
 
                 //没有设置，查询表模板
                 if (oScene == null || oScene.RangeList == null || oScene.RangeList.Count == 0)
                 {
-                    oScene = repo.GetOne(rtId, Enum_ScenarioType.Used);
+                    oScene = repo.GetOne(rtId, Enum_ScenarioType.Default);
                 }
             }
             else
             {
                 // Without a step, editable opens use the Used scenario and read-only opens use the
                 // Default one.
-                oScene = repo.GetOne(rtId, readOnly == false ? Enum_ScenarioType.Used : Enum_ScenarioType.Default);
+                oScene = repo.GetOne(rtId, readOnly == false ? Enum_ScenarioType.Default : Enum_ScenarioType.Default);
             }
 
             // A scenario with id 0 counts as not found. The layout is then generated from the
@@ -286,7 +286,7 @@ namespace EsWeb.Models
 
                 //表模板的字段必须插入默认的默认模板
                 List<MbRange> lst = EsFuncBook.MakeDefaultMbRanges(oESRtTables);
-                oScene.ShowType = Enum_ScenarioShowType.TopToBottom;
+                oScene.ShowType = Enum_ScenarioShowType.page;
                 oScene.RangeList = lst;
                 oScene.LinkId = rtId;
             }
@@ -463,7 +463,7 @@ namespace EsWeb.Models
             if (addRecent == true)
             {
                 // Keeps at most 10 recent entries per user for forms.
-                oESM.SaveURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.Form, rtId, 10);
+                oESM.SaveURecent(thisConn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.eRecTmpOpen, rtId, 10);
             }
 
 
@@ -490,15 +490,15 @@ namespace EsWeb.Models
 
             // pos is 0-based. Downward tables move down by pos rows, and expandable tables move
             // right by pos columns.
-            if (t.Style == CESEnum_TabStyle.DownwardTable)
+            if (t.Style == CESEnum_TabStyle.byRow)
             {
                 r += pos;
             }
-            else if (t.Style == CESEnum_TabStyle.ExpandableTable)
+            else if (t.Style == CESEnum_TabStyle.byRow)
             {
                 c += pos;
             }
-            else if (t.Style == CESEnum_TabStyle.CrossTable)
+            else if (t.Style == CESEnum_TabStyle.cross)
             {
                 // In a cross table, pos runs across the field's column width first. Width 3 and
                 // pos 7 move 2 rows down and 1 column right.
@@ -700,7 +700,7 @@ namespace EsWeb.Models
 
                 return nodes;
             }
-            else if (list.GrpType == CESEnum_ListGrpType.SubTable)
+            else if (list.GrpType == CESEnum_ListGrpType.GrpOther)
             {
                 // Sub-table grouping takes its tree from the first field that has a tree id. With
                 // none, first is null and this throws.
@@ -784,7 +784,7 @@ namespace EsWeb.Models
 
                 return cond;
             }
-            else if (std.GrpType == CESEnum_ListGrpType.SubTable)
+            else if (std.GrpType == CESEnum_ListGrpType.GrpOther)
             {
                 var first = (from t in std.GetStdFlds() where t.TreeId != 0 select t).FirstOrDefault();
 
@@ -892,7 +892,7 @@ namespace EsWeb.Models
             //树型信息，只初始化一次
             if (first)
             {
-                if (list.HasGrp || list.GrpType == CESEnum_ListGrpType.SubTable)
+                if (list.HasGrp || list.GrpType == CESEnum_ListGrpType.GrpOther)
                 {
 
                     ESWeb10.DataTreeToMb treeData = new ESWeb10.DataTreeToMb();
@@ -912,21 +912,21 @@ namespace EsWeb.Models
             //把分组条件填充到其它关系表达式
             if (rft.LimitExpand)
             {
-                if ((tab.Style == CESEnum_TabStyle.DownwardTable && !tab.ExtDownward)
-                    || tab.Style == CESEnum_TabStyle.ExpandableTable && !tab.ExtRightward
-                    || (tab.Style == CESEnum_TabStyle.CrossTable && ((rtf.HeadMark == 1 && !tab.ExtDownward) || (rtf.HeadMark == 2 && !tab.ExtRightward))))
+                if ((tab.Style == CESEnum_TabStyle.byRow && !tab.ExtDownward)
+                    || tab.Style == CESEnum_TabStyle.byRow && !tab.ExtRightward
+                    || (tab.Style == CESEnum_TabStyle.cross && ((rtf.HeadMark == 1 && !tab.ExtDownward) || (rtf.HeadMark == 2 && !tab.ExtRightward))))
                 {
                     // The target table is named "T" plus the id; a cross table adds "_1" or "_2"
                     // by the field's head mark.
-                    XlTable extTab = webBook.xlTables.GetByName("T" + tab.Id + ((tab.Style == CESEnum_TabStyle.CrossTable) ? ("_" + rtf.HeadMark) : ""));
+                    XlTable extTab = webBook.xlTables.GetByName("T" + tab.Id + ((tab.Style == CESEnum_TabStyle.cross) ? ("_" + rtf.HeadMark) : ""));
                     int setNum = 1;
-                    if (extTab.Style == CESEnum_TabStyle.DownwardTable)
+                    if (extTab.Style == CESEnum_TabStyle.byRow)
                     {
                         // Rows left from the current row to the end of the table. With current row
                         // 5 and last row 9, five entries can be filled.
                         setNum = extTab.Rng.r2 - r + 1;
                     }
-                    else if (extTab.Style == CESEnum_TabStyle.ExpandableTable)
+                    else if (extTab.Style == CESEnum_TabStyle.byRow)
                     {
                         setNum = extTab.Rng.c2 - c + 1;
                     }
@@ -968,7 +968,7 @@ namespace EsWeb.Models
 
             // Pages hold 20 rows, with pageBaseOne starting at 1. iErr comes back holding the
             // total row count.
-            var dtRs = repo.Execute(list, ref iErr, 20, pageBaseOne, ToGrpCond(treeName, list), ToFilterCond(filters, list), Util.ToKeywordFilter(search),"", CESEnum_OrdType.Item, book.RtId, book.kk, Util.localDbKey(st));
+            var dtRs = repo.Execute(list, ref iErr, 20, pageBaseOne, ToGrpCond(treeName, list), ToFilterCond(filters, list), Util.ToKeywordFilter(search),"", CESEnum_OrdType.eOrderByNone, book.RtId, book.kk, Util.localDbKey(st));
 
             if (dtRs == null)
             {
@@ -1053,7 +1053,7 @@ namespace EsWeb.Models
             }
 
             //置摘要
-            data.layout.DescFlds = (from f in baseinfos where (f.BaseType != (int)CESEnum_BaseType.Blob) && !f.Hidden && f.FldId != data.layout.TitleFld select f.FldId).ToArray();
+            data.layout.DescFlds = (from f in baseinfos where (f.BaseType != (int)CESEnum_BaseType.esBaseTypePic) && !f.Hidden && f.FldId != data.layout.TitleFld select f.FldId).ToArray();
 
             //置签章附件
             data.layout.IconFld = (from f in baseinfos where f.BaseType == cESBaseTypes.Blob && !f.Hidden select f.FldId).FirstOrDefault();
@@ -1097,7 +1097,7 @@ namespace EsWeb.Models
                 {
                     // Numeric and time fields with two values form a range, unless text comparison
                     // is requested. Other counts or two empties are skipped.
-                    if (!it.UseText && (fld.BaseType == (int)CESEnum_BaseType.Numeric || fld.BaseType == (int)CESEnum_BaseType.Time))
+                    if (!it.UseText && (fld.BaseType == (int)CESEnum_BaseType.esBaseTypeNum || fld.BaseType == (int)CESEnum_BaseType.esBaseTypeDate))
                     {
                         if (items.Count != 2)
                             continue;
@@ -1117,7 +1117,7 @@ namespace EsWeb.Models
                         {
                             // With only a lower bound, the Min date type means "from this value
                             // on". Otherwise it is an exact match.
-                            item.op = item.DateValueType == CesEnum_FilterDateType.Min ? ">=" : "=";
+                            item.op = item.DateValueType == CesEnum_FilterDateType.CesUserDefined ? ">=" : "=";
                             item.v = items[0];
 
                         }
@@ -1181,7 +1181,7 @@ namespace EsWeb.Models
             //树型信息，只初始化一次
             if (first)
             {
-                if (list.HasGrp || list.GrpType == CESEnum_ListGrpType.SubTable)
+                if (list.HasGrp || list.GrpType == CESEnum_ListGrpType.GrpOther)
                 {
                     ESWeb10.DataTreeToMb treeData = new ESWeb10.DataTreeToMb();
                     treeData.mia = false;
@@ -1199,7 +1199,7 @@ namespace EsWeb.Models
 
             int iErr = 0;
             // Same 20-row paging as GetPopListData, but run without record or book context.
-            var dtRs = repo.Execute(list, ref iErr, 20, pageBaseOne, ToGrpCond(treeName, list), ToFilterCond(filters, list), Util.ToKeywordFilter(search), "", CESEnum_OrdType.Item, "", "", Util.localDbKey(st));
+            var dtRs = repo.Execute(list, ref iErr, 20, pageBaseOne, ToGrpCond(treeName, list), ToFilterCond(filters, list), Util.ToKeywordFilter(search), "", CESEnum_OrdType.eOrderByNone, "", "", Util.localDbKey(st));
             if (dtRs == null)
             {
                 SetError(repo);
@@ -1270,11 +1270,11 @@ namespace EsWeb.Models
             data.layout.TitleFld = (from f in std where f.IsReturnText && !f.Hidden select f.FldId).FirstOrDefault();
             if (data.layout.TitleFld == 0)
             {
-                data.layout.TitleFld = (from f in std where f.BaseType != (int)CESEnum_BaseType.Blob && !f.Hidden select f.FldId).FirstOrDefault();
+                data.layout.TitleFld = (from f in std where f.BaseType != (int)CESEnum_BaseType.esBaseTypePic && !f.Hidden select f.FldId).FirstOrDefault();
             }
 
             //置摘要
-            data.layout.DescFlds = (from f in std where (f.BaseType != (int)CESEnum_BaseType.Blob) && !f.Hidden && f.FldId != data.layout.TitleFld select f.FldId).ToArray();
+            data.layout.DescFlds = (from f in std where (f.BaseType != (int)CESEnum_BaseType.esBaseTypePic) && !f.Hidden && f.FldId != data.layout.TitleFld select f.FldId).ToArray();
 
 
             //置签章附件
@@ -1394,7 +1394,7 @@ namespace EsWeb.Models
                 }
                 else
                 {
-                    if (!it.UseText && (fld.Type == (int)CESEnum_BaseType.Numeric || fld.Type == (int)CESEnum_BaseType.Time))
+                    if (!it.UseText && (fld.Type == (int)CESEnum_BaseType.esBaseTypeNum || fld.Type == (int)CESEnum_BaseType.esBaseTypeDate))
                     {
                         if (items.Count != 2)
                             continue;
@@ -1412,7 +1412,7 @@ namespace EsWeb.Models
                         {
                             // The lower bound becomes ">=" only for the Min date type, otherwise
                             // "=". This matches the typed builder above.
-                            cond.SetAttribute("op1", it .ItemData== (int)CesEnum_FilterDateType.Min ? ">=" : "=");
+                            cond.SetAttribute("op1", it .ItemData== (int)CesEnum_FilterDateType.CesUserDefined ? ">=" : "=");
                             cond.SetAttribute("v1", items[0]);
                             cond.SetAttribute("v2", "");
                         }
@@ -1540,7 +1540,7 @@ namespace EsWeb.Models
             var exp = agent.getRepVar(spec);
             // Only tables that hold records evaluate the expression row-relative to the edited
             // cell.
-            var tt = t.Style != CESEnum_TabStyle.NoRecTable;
+            var tt = t.Style != CESEnum_TabStyle.simple;
             XlRng rng = new XlRng();
             rng.SetRng(R, C, R, C, Sh);
             r.Rule_GetRepVar(exp, t.TabId, tt, rng, true);
@@ -1558,7 +1558,7 @@ namespace EsWeb.Models
             if (sid != 0)
             {
                 // NotUse as the type means look the entry up by id instead of by name and type.
-                SetFldStdInfoOnDynamic(fld, sid.ToString(), CESEnum_StdType.NotUse);
+                SetFldStdInfoOnDynamic(fld, sid.ToString(), CESEnum_StdType.unknown);
                 if (fld.stdName != "")
                 {
                     nStdMia = fld.StdMia;
@@ -1583,7 +1583,7 @@ namespace EsWeb.Models
         private void SetFldStdInfoOnDynamic(XlField f, string stdNameOrId, CESEnum_StdType stdType)
         {
             ESRtFldStd fldStd = null;
-            if (stdType == CESEnum_StdType.NotUse)
+            if (stdType == CESEnum_StdType.unknown)
             {
                 foreach (var s in f.m_oFldStdList)
                 {
@@ -2092,7 +2092,7 @@ namespace EsWeb.Models
             }
 
             string sDor = "r";
-            if (Util.GetAttributeInt(oTable, "s", (int)CESEnum_TabStyle.DownwardTable) == (int)CESEnum_TabStyle.ExpandableTable)
+            if (Util.GetAttributeInt(oTable, "s", (int)CESEnum_TabStyle.byRow) == (int)CESEnum_TabStyle.byRow)
             {
                 sDor = "c";
             }
@@ -2101,7 +2101,7 @@ namespace EsWeb.Models
             int nRnOrCn = 0;
 
             //交叉表
-            if (Util.GetAttributeInt(oTable, "s", (int)CESEnum_TabStyle.DownwardTable) == (int)CESEnum_TabStyle.CrossTable)
+            if (Util.GetAttributeInt(oTable, "s", (int)CESEnum_TabStyle.byRow) == (int)CESEnum_TabStyle.cross)
             {
                 // Cross tables grow rows for input 0 or 1 and columns for any other value. The
                 // last row or column is read from the table node itself.
@@ -2143,7 +2143,7 @@ namespace EsWeb.Models
 
             // row is 0-based and counted from the table start. row 2 of a downward table starting
             // at row 5 means sheet row 7.
-            return this.GetResponseAfterAddRow_(m_oBaseBook, (t.Style != CESEnum_TabStyle.DownwardTable ? "c" : "r"), (t.Style != CESEnum_TabStyle.DownwardTable ? t.Rng.c1 : t.Rng.r1) + row);
+            return this.GetResponseAfterAddRow_(m_oBaseBook, (t.Style != CESEnum_TabStyle.byRow ? "c" : "r"), (t.Style != CESEnum_TabStyle.byRow ? t.Rng.c1 : t.Rng.r1) + row);
         }
 
         public ESWeb10.DataDelRowToMb DeleteRow(WebBookRepo webBook, int tId, int rnBaseZero, int crossTabInput = -1)
@@ -2179,20 +2179,20 @@ namespace EsWeb.Models
             string sDor = "";
             int nRegRn = 0;
             int beginRc = 0;
-            if (t.Style == CESEnum_TabStyle.DownwardTable)
+            if (t.Style == CESEnum_TabStyle.byRow)
             {
                 sDor = "r";
                 nRegRn = t.Rng.r2;
                 // rnBaseZero counts from the first data row or column, so 0 is the first record.
                 beginRc = t.Rng.r1 + rnBaseZero;
             }
-            else if (t.Style == CESEnum_TabStyle.ExpandableTable)
+            else if (t.Style == CESEnum_TabStyle.byRow)
             {
                 sDor = "c";
                 nRegRn = t.Rng.c2;
                 beginRc = t.Rng.c1 + rnBaseZero;
             }
-            else if (t.Style == CESEnum_TabStyle.CrossTable)
+            else if (t.Style == CESEnum_TabStyle.cross)
             {
                 if (crossTabInput == 2)
                 {
@@ -2544,7 +2544,7 @@ namespace EsWeb.Models
             foreach (var mbTable in oTables)
             {
                 // Cross tables are split over several sheet tables, so they get their own builder.
-                if (mbTable.Style != (int)CESEnum_TabStyle.CrossTable)
+                if (mbTable.Style != (int)CESEnum_TabStyle.cross)
                     MakeDataTables_(dataTables, mbTable, xlTables, arrV, m_oBaseBook.moFormat, rcFlag, beginRC);
                 else
                     MakeDataTables_cross(dataTables, mbTable, xlTables, arrV, m_oBaseBook.moFormat);
@@ -2567,18 +2567,18 @@ namespace EsWeb.Models
             if (oTable.maxRn != 0)
                 Debug.Assert(oTable.maxRn == 0);
             // A table without records always has exactly one record.
-            int recordNum = t.Style == CESEnum_TabStyle.NoRecTable ? 1 : t.RecNum;
+            int recordNum = t.Style == CESEnum_TabStyle.simple ? 1 : t.RecNum;
             int startRn = 1;
             // When rcFlag is set, only records from beginRC on are built. With the table starting
             // at row 5 and beginRC 8, startRn is 4. A position outside the table builds no rows,
             // but the fields are still sent.
-            if (!string.IsNullOrEmpty(rcFlag) && t.Style != CESEnum_TabStyle.NoRecTable)
+            if (!string.IsNullOrEmpty(rcFlag) && t.Style != CESEnum_TabStyle.simple)
             {
-                if (rcFlag == "r" && t.Style == CESEnum_TabStyle.DownwardTable && (beginRC >= t.Rng.r1 && beginRC <= t.Rng.r2))
+                if (rcFlag == "r" && t.Style == CESEnum_TabStyle.byRow && (beginRC >= t.Rng.r1 && beginRC <= t.Rng.r2))
                 {
                     startRn = beginRC - t.Rng.r1 + 1;
                 }
-                else if (rcFlag == "c" && t.Style == CESEnum_TabStyle.ExpandableTable && (beginRC >= t.Rng.c1 && beginRC <= t.Rng.c2))
+                else if (rcFlag == "c" && t.Style == CESEnum_TabStyle.byRow && (beginRC >= t.Rng.c1 && beginRC <= t.Rng.c2))
                 {
                     startRn = beginRC - t.Rng.c1 + 1;
                 }
@@ -2596,7 +2596,7 @@ namespace EsWeb.Models
 
             string sIndexKeyFldIds = oTable.rowIndexSpec;
             string[] fldIdsArray = null;
-            if (!string.IsNullOrEmpty(sIndexKeyFldIds) && t.Style != CESEnum_TabStyle.NoRecTable)
+            if (!string.IsNullOrEmpty(sIndexKeyFldIds) && t.Style != CESEnum_TabStyle.simple)
             {
                 fldIdsArray = sIndexKeyFldIds.Split(',');
             }
@@ -2607,7 +2607,7 @@ namespace EsWeb.Models
                 oTable.rows.Add(oRow);
                 oRow.indexText = "";
 
-                if (!string.IsNullOrEmpty(sIndexKeyFldIds) && t.Style != CESEnum_TabStyle.NoRecTable)
+                if (!string.IsNullOrEmpty(sIndexKeyFldIds) && t.Style != CESEnum_TabStyle.simple)
                 {
                     string valIndex = sIndexKeyFldIds;
                     for (int i = 0; i <= fldIdsArray.Length - 1; i++)
@@ -2620,11 +2620,11 @@ namespace EsWeb.Models
                         XlField f = t.Fld(XlField.MakeLocalName(fldId));
                         var indexR = f.Rng.r1;
                         var indexC = f.Rng.c1;
-                        if (t.Style == CESEnum_TabStyle.DownwardTable)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             indexR += rn - 1;
                         }
-                        else if (t.Style == CESEnum_TabStyle.ExpandableTable)
+                        else if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             indexC += rn - 1;
                         }
@@ -2683,13 +2683,13 @@ namespace EsWeb.Models
 
                     int r = f.Rng.r1;
                     int c1 = f.Rng.c1;
-                    if (t.Style != CESEnum_TabStyle.NoRecTable)
+                    if (t.Style != CESEnum_TabStyle.simple)
                     {
-                        if (t.Style == CESEnum_TabStyle.DownwardTable)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             r += rn - 1;
                         }
-                        else if (t.Style == CESEnum_TabStyle.ExpandableTable)
+                        else if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             c1 += rn - 1;
                         }
@@ -2781,7 +2781,7 @@ namespace EsWeb.Models
             {
                 id = mbT.RttId,
                 title = mbT.Title,
-                style = (int)CESEnum_TabStyle.CrossTable,
+                style = (int)CESEnum_TabStyle.cross,
                 sh = t1.SheetId - 1,
                 maxRn = t1.MaxRn * t2.MaxRn,
                 extDownward = t1.ExtDownward,
@@ -2839,11 +2839,11 @@ namespace EsWeb.Models
                             var indexC = f.Rng.c1;
                             // Row-head fields move by row, column-head fields by column, and body
                             // fields by both.
-                            if (f.Parent.Style == CESEnum_TabStyle.DownwardTable)
+                            if (f.Parent.Style == CESEnum_TabStyle.byRow)
                             {
                                 indexR += rn - 1;
                             }
-                            else if (f.Parent.Style == CESEnum_TabStyle.ExpandableTable)
+                            else if (f.Parent.Style == CESEnum_TabStyle.byRow)
                             {
                                 indexC += cn - 1;
                             }
@@ -2921,11 +2921,11 @@ namespace EsWeb.Models
 
                         int r = f.Rng.r1;
                         int c1 = f.Rng.c1;
-                        if (f.Parent.Style == CESEnum_TabStyle.DownwardTable)
+                        if (f.Parent.Style == CESEnum_TabStyle.byRow)
                         {
                             r += rn - 1;
                         }
-                        else if (f.Parent.Style == CESEnum_TabStyle.ExpandableTable)
+                        else if (f.Parent.Style == CESEnum_TabStyle.byRow)
                         {
                             c1 += cn - 1;
                         }
@@ -3041,16 +3041,16 @@ namespace EsWeb.Models
 
             // rowIndex is counted from the field's first row for downward tables, or its first
             // column for expandable tables.
-            if (rtTable.Style == CESEnum_TabStyle.DownwardTable)
+            if (rtTable.Style == CESEnum_TabStyle.byRow)
             {
                 r = r + rowIndex;
             }
-            if (rtTable.Style == CESEnum_TabStyle.ExpandableTable)
+            if (rtTable.Style == CESEnum_TabStyle.byRow)
             {
                 c = c + rowIndex;
             }
             //动态链接
-            if (rtField.LinkType == Enum_LinkType.Option)
+            if (rtField.LinkType == Enum_LinkType.eLinkOptionalRt)
             {
                 // Option links choose their target from the cell's values. No match returns null.
                 rtfld = webBook.GetFldLinkOptionRt(rtTable, rtField, r, c);
@@ -3061,12 +3061,12 @@ namespace EsWeb.Models
             var data = new ESWeb10.DataOpenLinkToMb();
 
             data.iLinkType = rtField.LinkType;
-            if (rtField.LinkType == Enum_LinkType.HyperLink)
+            if (rtField.LinkType == Enum_LinkType.eLinkToURL)
             {
                 var hpLink = webBook.GetFldLinkUrl(rtfld, r, c); 
                 data.sUrl = hpLink;
             }
-            else if (rtField.LinkType == Enum_LinkType.NDisk)
+            else if (rtField.LinkType == Enum_LinkType.eLinkToNetDisk)
             {
                 webBook.GetFldLinkNetDisk(rtfld, r, c);
             }
@@ -3097,20 +3097,20 @@ namespace EsWeb.Models
                 var isOpenReadonly = false;
                 // Read mode, or select-merge with an existing record, opens read-only and may need
                 // read rights.
-                if (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeRead || (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge && sRportNo != ""))
+                if (rtfld.LinkEditMode == CESEnum_linkOpenType.Show || (rtfld.LinkEditMode == CESEnum_linkOpenType.editOrCreate && sRportNo != ""))
                 {
                     //打开已有    
-                    if (rtfld.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.app_Read))
+                    if (rtfld.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR))
                     {
                         SetError(oESM);
                     }
                     isOpenReadonly = true;
                 }
-                else if ((rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeCreate) || (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeDynamic && sRportNo == "") ||
-                    (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge && sRportNo == ""))
+                else if ((rtfld.LinkEditMode == CESEnum_linkOpenType.create) || (rtfld.LinkEditMode == CESEnum_linkOpenType.editOrCreate && sRportNo == "") ||
+                    (rtfld.LinkEditMode == CESEnum_linkOpenType.editOrCreate && sRportNo == ""))
                 {
                     //打开新建的 
-                    if (!oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.CaseFill))
+                    if (!oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciC))
                     {
                         SetError(oESM);
                     }
@@ -3119,10 +3119,10 @@ namespace EsWeb.Models
                 {
                     // Other modes lacking link-follow rights fall back to read-only, and a locked
                     // record is read-only as well.
-                    if (!oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.linkFollow))
+                    if (!oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR))
                     {
                         //导航权限
-                        if (rtfld.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.app_Read))
+                        if (rtfld.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR))
                         {
                             SetError(oESM);
                         }
@@ -3151,11 +3151,11 @@ namespace EsWeb.Models
                 var token = rtfld.CheckAuth ? null : GetLinkToken(sRportNo);
                 string l_url = "";
                 //是否打开报表
-                if (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeRead)
+                if (rtfld.LinkEditMode == CESEnum_linkOpenType.Show)
                 {
                     l_url = string.Format("showform?rtId={0}&rcId={1}&op=0&u=0&d=0&undo=0", sRtId, sRportNo);
                 }
-                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeModify)
+                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.edit)
                 {
                     if (isOpenReadonly)
                         l_url = string.Format("showform?rtId={0}&rcId={1}&op=0&u=0&d=0&undo=0", sRtId, sRportNo);
@@ -3163,11 +3163,11 @@ namespace EsWeb.Models
                         l_url = string.Format("showform?rtId={0}&rcId={1}&op=1", sRtId, sRportNo);
                 }
                 //新建报表
-                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeCreate)
+                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.create)
                 {
                     l_url = string.Format("newform?rtId={0}&hasTransData={1}", sRtId, hasTrans ? 1 : 0);
                 }
-                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeDynamic)
+                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
                     if (!string.IsNullOrEmpty(sRportNo))
                     {
@@ -3182,7 +3182,7 @@ namespace EsWeb.Models
                         l_url = string.Format("newform?rtId={0}&hasTransData={1}", sRtId, hasTrans ? 1 : 0);
                     }
                 }
-                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge)
+                else if (rtfld.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
                     if (isOpenReadonly)
                         l_url = string.Format("showform?rtId={0}&rcId={1}&op=0&u=0&d=0&undo=0", sRtId, sRportNo);
@@ -3193,12 +3193,12 @@ namespace EsWeb.Models
                 {
                     l_url = l_url + "&tk=" + token;
                 }
-                if (rtField.LinkType != Enum_LinkType.HyperLink)  // 不是超链接类型
+                if (rtField.LinkType != Enum_LinkType.eLinkToURL)  // 不是超链接类型
                 {
                     l_url = l_url + "&flushAfterSave=0";
                 }
 
-                if (rtField.LinkType != Enum_LinkType.HyperLink)  // 不是超链接类型
+                if (rtField.LinkType != Enum_LinkType.eLinkToURL)  // 不是超链接类型
                 {
                     l_url = l_url + "&flushAfterSave=0";
                 }
@@ -3248,7 +3248,7 @@ namespace EsWeb.Models
             string sSpec = "";
             // Option links replace each "[table].[field]" in the spec with that field's value from
             // data. The first result column names the target template.
-            if (qryFld.LinkType == Enum_LinkType.Option)
+            if (qryFld.LinkType == Enum_LinkType.eLinkOptionalRt)
             {
                 //动态链接，根据条件查找链接的模板
                 sSpec = qryFld.OpCondSpecLinkRt;
@@ -3257,7 +3257,7 @@ namespace EsWeb.Models
                 {
                     string sFldName = matches[i].Groups[2].Value;
                     cESQryFld condFld = flds.Item(sFldName);
-                    bool isNumeric = condFld != null && condFld.BaseType == CESEnum_BaseType.Numeric;
+                    bool isNumeric = condFld != null && condFld.BaseType == CESEnum_BaseType.esBaseTypeNum;
                     // Numeric fields are written as plain numbers and all other values as quoted
                     // text. See ToSpecLiteral.
                     sSpec = sSpec.Replace(matches[i].Value, ToSpecLiteral(data[flds.Item(sFldName).FldId], isNumeric));
@@ -3274,12 +3274,12 @@ namespace EsWeb.Models
                 sRtId = rs.get_fieldsText(0, null);
                 fldLink = qryFld.FldLinks.FirstOrDefault(t => t.LinkRtId == sRtId);
             }
-            else if (qryFld.LinkType == Enum_LinkType.Template)
+            else if (qryFld.LinkType == Enum_LinkType.eLinkToRt)
             {
                 fldLink = qryFld.FldLinks[0];
                 sRtId = fldLink.LinkRtId;
             }
-            else if (qryFld.LinkType == Enum_LinkType.HyperLink)
+            else if (qryFld.LinkType == Enum_LinkType.eLinkToURL)
             {
                 fldLink = qryFld.FldLinks[0];
             }
@@ -3308,12 +3308,12 @@ namespace EsWeb.Models
                     arrPara[3, lastIdx] = int.Parse(parts[1]);
                     arrPara[4, lastIdx] = int.Parse(parts[2]);
                 }
-                else if (fldLink.LinkEditMode < CESEnum_linkOpenType.LinkOpenTypeCreate)
+                else if (fldLink.LinkEditMode < CESEnum_linkOpenType.create)
                 {
                     arrPara[3, lastIdx] = 1;
                     arrPara[4, lastIdx] = 0;
                 }
-                else if (fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge)
+                else if (fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
                     arrPara[3, lastIdx] = 1;
                     arrPara[4, lastIdx] = 1;
@@ -3326,7 +3326,7 @@ namespace EsWeb.Models
             }
 
             string sUrl = "";
-            if (qryFld.LinkType == Enum_LinkType.HyperLink)
+            if (qryFld.LinkType == Enum_LinkType.eLinkToURL)
             {
                 sUrl = fldLink.LinkToUrl;
                 if (sUrl.Contains("{"))
@@ -3383,7 +3383,7 @@ namespace EsWeb.Models
                 }
 
                 // Modes below Create only open existing records, so finding none fails.
-                if (fldLink.LinkEditMode < CESEnum_linkOpenType.LinkOpenTypeCreate && string.IsNullOrEmpty(sRcId))
+                if (fldLink.LinkEditMode < CESEnum_linkOpenType.create && string.IsNullOrEmpty(sRcId))
                 {
                     m_err.SetError(Util.GetString(Rm, "R83162", "未能打开链接模板"));
                     return null;
@@ -3391,27 +3391,27 @@ namespace EsWeb.Models
 
                 //判断权限
                 bool isReadOnly = false;
-                if (fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeRead || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge)
+                if (fldLink.LinkEditMode == CESEnum_linkOpenType.Show || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
-                    if (sRcId != "" && fldLink.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.app_Read))
+                    if (sRcId != "" && fldLink.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR))
                     {
                         m_err.SetError(Util.GetString(Rm, "R83163", "没有权限打开此链接"));
                         return null;
                     }
                 }
-                if (fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeCreate || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeDynamic || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge)
+                if (fldLink.LinkEditMode == CESEnum_linkOpenType.create || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
-                    if (sRcId == "" && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.CaseFill))
+                    if (sRcId == "" && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciC))
                     {
                         m_err.SetError(Util.GetString(Rm, "R83163", "没有权限打开此链接"));
                         return null;
                     }
                 }
-                if (fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeModify || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeDynamic)
+                if (fldLink.LinkEditMode == CESEnum_linkOpenType.edit || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
-                    if (sRcId != "" && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.linkFollow))
+                    if (sRcId != "" && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR))
                     {
-                        if (fldLink.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.app_Read))
+                        if (fldLink.CheckAuth && !oESM.GetTmpAcl_withUser(sRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.eAciR))
                         {
                             m_err.SetError(Util.GetString(Rm, "R83163", "没有权限打开此链接"));
                             return null;
@@ -3427,7 +3427,7 @@ namespace EsWeb.Models
                 // Marks the next form open in this session as reached through a link.
                 Session.Set("isLink", true);
 
-                if (fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeRead || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeDynamic || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeModify)
+                if (fldLink.LinkEditMode == CESEnum_linkOpenType.Show || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate || fldLink.LinkEditMode == CESEnum_linkOpenType.edit)
                 {
                     if (!string.IsNullOrEmpty(sRcId))
                     {
@@ -3442,7 +3442,7 @@ namespace EsWeb.Models
                             sUrl = sUrl + "&op=1";
                     }
                 }
-                if (fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeCreate || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeDynamic || fldLink.LinkEditMode == CESEnum_linkOpenType.LinkOpenTypeSelMerge)
+                if (fldLink.LinkEditMode == CESEnum_linkOpenType.create || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate || fldLink.LinkEditMode == CESEnum_linkOpenType.editOrCreate)
                 {
                     if (string.IsNullOrEmpty(sRcId))
                     {

@@ -20,7 +20,7 @@ namespace EsWeb.Models
         public string DtNameDest = "";
 
         //目标表单类型
-        public CESEnum_TabStyle DestTabStyle = CESEnum_TabStyle.Horizon;
+        public CESEnum_TabStyle DestTabStyle = CESEnum_TabStyle.byRow;
         /// <summary>
         /// Applies only when the target detail table has the same structure.
         /// </summary>

@@ -105,7 +105,7 @@ namespace EsWeb.Models
 
                 if (e.Status == WebExceptionStatus.ProtocolError)
                 {
-                    SetErr("获取飞书 Tenant_access_token 出错: " + msg, 102, CESEnum_ErrType.WEB);
+                    SetErr("获取飞书 Tenant_access_token 出错: " + msg, 102, CESEnum_ErrType.ESWebCore);
                     StateManager.log.log("飞书 Tenant_access_token 出错: " + msg);
                 }
                 else
@@ -118,7 +118,7 @@ namespace EsWeb.Models
             }
             catch (Exception e)
             {
-                SetErr("获取飞书 Tenant_access_token 出错: " + e.Message, 102, CESEnum_ErrType.WEB);
+                SetErr("获取飞书 Tenant_access_token 出错: " + e.Message, 102, CESEnum_ErrType.ESWebCore);
                 StateManager.log.log("飞书 Tenant_access_token 出错: " + e.Message);
                 return false;
             }
@@ -192,7 +192,7 @@ namespace EsWeb.Models
 
                 if (e.Status == WebExceptionStatus.ProtocolError)
                 {
-                    SetErr("获取飞书 user_access_token 出错: " + msg, 102, CESEnum_ErrType.WEB);
+                    SetErr("获取飞书 user_access_token 出错: " + msg, 102, CESEnum_ErrType.ESWebCore);
                     StateManager.log.log("飞书 user_access_token 出错: " + msg);
                     return false;
                 }
@@ -203,7 +203,7 @@ namespace EsWeb.Models
             }
             catch (Exception e)
             {
-                SetErr("获取飞书 user_access_token 出错: " + e.Message, 102, CESEnum_ErrType.WEB);
+                SetErr("获取飞书 user_access_token 出错: " + e.Message, 102, CESEnum_ErrType.ESWebCore);
                 StateManager.log.log("飞书 user_access_token 出错: " + e.Message);
                 return false;
             }
@@ -264,7 +264,7 @@ namespace EsWeb.Models
                 // general catch, which returns false without logging.
                 if (code == 0)
                     return true;
-                SetErr(sMsg, code, CESEnum_ErrType.WEB);                
+                SetErr(sMsg, code, CESEnum_ErrType.ESWebCore);                
                 sMsg = m_err.ToString();
                 StateManager.log.log("SendMessage Error: " + m_err.ToString());
                 return false;
@@ -285,7 +285,7 @@ namespace EsWeb.Models
 
                 if (e.Status == WebExceptionStatus.ProtocolError)
                 {
-                    SetErr("飞书 sendFsMessage 出错: " + errMsg, 102, CESEnum_ErrType.WEB);
+                    SetErr("飞书 sendFsMessage 出错: " + errMsg, 102, CESEnum_ErrType.ESWebCore);
 
                     StateManager.log.log("飞书 sendFsMessage 出错: " + errMsg);
                     return false;
@@ -297,7 +297,7 @@ namespace EsWeb.Models
             }
             catch (Exception e)
             {                
-                SetErr("飞书 sendFsMessage 出错: " + e.Message, 102, CESEnum_ErrType.WEB);
+                SetErr("飞书 sendFsMessage 出错: " + e.Message, 102, CESEnum_ErrType.ESWebCore);
                 return false;
             }                        
         }
@@ -457,7 +457,7 @@ namespace EsWeb.Models
             string message = ((JValue)joAll["msg"]).ToString();
             if(code != 0)
             {
-                SetErr(message, code, CESEnum_ErrType.WEB);
+                SetErr(message, code, CESEnum_ErrType.ESWebCore);
                 return false;
             }
 

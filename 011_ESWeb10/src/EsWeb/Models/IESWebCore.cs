@@ -42,7 +42,7 @@ namespace EsWeb.Models
         /// </summary>
         public bool UserCanNewCase(CESTypeConnState conn, string rtId, int userId, ref cUserTmpAcl userTmpAcl)
         {
-            if (conn.loginInfo.loginType == CESEnum_LoginType.NewCaseLink) return false;
+            if (conn.loginInfo.loginType == CESEnum_LoginType.logESWeb) return false;
 
             try
             {
@@ -51,7 +51,7 @@ namespace EsWeb.Models
                 // The within-rule status that the access check fills in is discarded; only
                 // userTmpAcl is passed back to the caller.
                 string withinRuleStatusJson = "";
-                return authMgr.UserCanNewCase(CESEnum_KeyName.RtID, rtId, userId,ref withinRuleStatusJson, ref userTmpAcl);
+                return authMgr.UserCanNewCase(CESEnum_KeyName.esByRt, rtId, userId,ref withinRuleStatusJson, ref userTmpAcl);
             }
             catch (Exception error)
             {

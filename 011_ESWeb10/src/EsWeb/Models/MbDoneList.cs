@@ -95,9 +95,9 @@ namespace EsWeb.Models
             //1. 取标题索引内容，如果含有内容表名，则需要联合检索
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(m_oSt);
-            cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.KeyRtId);
+            cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esByRt);
 
-            string flds = FldNames(EnumFldPrefix.XFrom);
+            string flds = FldNames(EnumFldPrefix.none);
             string tbls = "ES_v_Done,ES_RepCase";
             string dtName = "";
             string where1 = "";

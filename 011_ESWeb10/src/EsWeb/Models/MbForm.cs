@@ -271,7 +271,7 @@ namespace EsWeb.Models
                 // number is checked after each call.
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.NewCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.NewCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 } 
 
@@ -286,7 +286,7 @@ namespace EsWeb.Models
                     null, lastKK, isOpenByLink, false, userTmpAcl, copyFm == null ? null : copyFm.WebBook);
                 if (data == null)
                 {
-                    this.SetErr("MbForm.NewCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.NewCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
 
@@ -326,7 +326,7 @@ namespace EsWeb.Models
 
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.OpenCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.OpenCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 DataRepCaseToMb data = innerBook.MakeFuncBook(ref sesData.MbScenario, ref sesData.MbFuncInfo, ref sesData.MbTables,
@@ -335,7 +335,7 @@ namespace EsWeb.Models
                     null, "", isOpenByLink, ignoreNfsErr, null, null, noCheckAuth);
                 if (data == null)
                 {
-                    this.SetErr("MbForm.OpenCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.OpenCase: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 // An opened case keeps its existing work-item id. Only a new case or DoWi stores
@@ -376,7 +376,7 @@ namespace EsWeb.Models
                 innerBook = new EsFuncBook(thisConn, ctx);
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.DoWi: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.DoWi: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 string state;
@@ -390,7 +390,7 @@ namespace EsWeb.Models
                     view, state, true, false);
                 if (data == null)
                 {
-                    this.SetErr("MbForm.DoWi: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.DoWi: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 this._GetDataFromInnerObj(data, false);
@@ -477,7 +477,7 @@ namespace EsWeb.Models
                                 {
                                     oDic["em"] = Util.GetString(res.ResourceManager, "R278", "输入值非法。\n\n其他用户已经限定了可以输入该单元格的数值。");
                                 }
-                                this.SetErr(oDic["em"].ToString(), -1, CESEnum_ErrType.ConnErr);
+                                this.SetErr(oDic["em"].ToString(), -1, CESEnum_ErrType.DBErr);
                                 return false;
                             }
                         }
@@ -488,7 +488,7 @@ namespace EsWeb.Models
                 DataSaveCaseToMb data = innerBook.SaveCase(baseBookRepo, selectedUsers, locationInfos, false, stateBase);
                 if (data == null)
                 {
-                    this.SetErr("MbForm.Save: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.Save: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 //保存案卷校验
@@ -530,7 +530,7 @@ namespace EsWeb.Models
 
 
 
-                    this.SetErr(data.errDesc, -1, CESEnum_ErrType.ConnErr);
+                    this.SetErr(data.errDesc, -1, CESEnum_ErrType.DBErr);
                     return false; //此函数结束操作
                 }
 
@@ -570,7 +570,7 @@ namespace EsWeb.Models
             if (!EsWebCore.DeleteCase(thisConn, rcId, m_oMbFormProp.RtId, null,
                 ref attLimit, ref errNumber, ref errDesc))
             {
-                this.SetErr(errDesc, errNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr(errDesc, errNumber, CESEnum_ErrType.DBErr);
                 return false;
             }
             return true;
@@ -586,7 +586,7 @@ namespace EsWeb.Models
             string errDesc = "";
             if (!EsWebCore.Undo(thisConn, wiId, ref errNumber, ref errDesc, rcId))
             {
-                this.SetErr(errDesc, errNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr(errDesc, errNumber, CESEnum_ErrType.DBErr);
                 return false;
             }
             return true;
@@ -610,7 +610,7 @@ namespace EsWeb.Models
 
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.ExecRules: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.ExecRules: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                 }
 
                 return this._GetDataAfterRequestCal(data);
@@ -718,7 +718,7 @@ namespace EsWeb.Models
             }
             if (innerBook.err().ErrNumber != 0)
             {
-                this.SetErr("MbForm.SetValueForBindFldStd: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr("MbForm.SetValueForBindFldStd: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                 StateManager.log.log(this.ErrInfo.ToString());
             }
             return _GetDataAfterRequestCal(data);
@@ -791,7 +791,7 @@ namespace EsWeb.Models
                 DataRequestCalToMb data = innerBook.RequestCal(baseBookRepo, auto, activeId, "");
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.FldChanged: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.FldChanged: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                 }
                 if (dataValidation) return _GetDvResultFromESWebCore(data);
 
@@ -849,7 +849,7 @@ namespace EsWeb.Models
             DataDelRowToMb data = innerBook.DeleteRow(baseBookRepo, rttId, i, crossTabInput);
             if (innerBook.err().ErrNumber != 0)
             {
-                this.SetErr("MbForm.RemoveRow: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr("MbForm.RemoveRow: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                 throw new Exception(this.ErrInfo.ToString());
             }
 
@@ -905,7 +905,7 @@ namespace EsWeb.Models
                 DataAddRowToMb data = innerBook.AddRow(baseBookRepo, rttId, crossTabInput, num);
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.AddEmptyRow: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.AddEmptyRow: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     throw new Exception(this.ErrInfo.ToString());
                 }
                 return _DealRtnDataFormESWebCore_AddRow(data, rttId, crossTabInput);
@@ -996,7 +996,7 @@ namespace EsWeb.Models
             // All three cross areas (column head, row head, body) must exist for this table, or
             // the FirstOrDefault below returns null and throws. The sheet id counts from 1, so it
             // is reduced by one to index cells.
-            XlTable colHeadT = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.CrossColHead).FirstOrDefault();
+            XlTable colHeadT = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.cross).FirstOrDefault();
             var cells = baseBk.m_oXlBookData.cells[colHeadT.SheetId - 1];
             for (int c = colHeadT.Rng.c1; c <= colHeadT.Rng.c2; c++)
             {
@@ -1013,7 +1013,7 @@ namespace EsWeb.Models
                 }
             }
 
-            XlTable rowHeadT = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.CrossRowHead).FirstOrDefault();
+            XlTable rowHeadT = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.cross).FirstOrDefault();
             cells = baseBk.m_oXlBookData.cells[rowHeadT.SheetId - 1];
             for (int r = rowHeadT.Rng.r1; r <= rowHeadT.Rng.r2; r++)
             {
@@ -1036,7 +1036,7 @@ namespace EsWeb.Models
             // Otherwise the record index i is returned unchanged.
             if (row != 0 || col != 0)
             {
-                XlRng rng = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.CrossBody).FirstOrDefault().Flds[0].Rng;
+                XlRng rng = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.cross).FirstOrDefault().Flds[0].Rng;
                 if (row == -1) row = rng.r1;
                 if (col == -1) col = rng.c1;
                 return (row - rng.r1) * (rng.c2 - rng.c1 + 1) + col - rng.c1;
@@ -1071,7 +1071,7 @@ namespace EsWeb.Models
                 DataListToMb data = innerBook.GetPopListData(baseBookRepo, fldSpec, listId, pageNo, search, treeName, first, filters);
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.GetList: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.GetList: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     throw new Exception(this.ErrInfo.ToString());
                 }
 
@@ -1094,10 +1094,10 @@ namespace EsWeb.Models
                 string errDesc = innerBook.err().ErrDescription;
                 if (String.IsNullOrWhiteSpace(errDesc))
                 {
-                    this.SetErr("MbForm.GetList: " + e.Message, -1, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.GetList: " + e.Message, -1, CESEnum_ErrType.DBErr);
                     throw new Exception(e.Message);
                 }
-                this.SetErr("MbForm.GetList: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr("MbForm.GetList: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                 throw new Exception(innerBook.err().ErrDescription);
             }
         }
@@ -1120,7 +1120,7 @@ namespace EsWeb.Models
                 DataTreeToMb data = innerBook.GetPopTreeData(baseBookRepo, fldSpec, treeId);
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.GetTree: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.GetTree: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     throw new Exception(this.ErrInfo.ToString());
                 }
                 MbTree tree = new MbTree();
@@ -1150,7 +1150,7 @@ namespace EsWeb.Models
                 DataUserSignToMb data = innerBook.GetUserSigns(0);
                 if (data == null)
                 {
-                    this.SetErr("MbForm.GetSigns: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.GetSigns: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return rtn;
                 }
                 ESRtFldSign fldSign = innerBook.GetFldSign(baseBookRepo, rtfId, rttId);
@@ -1360,10 +1360,10 @@ namespace EsWeb.Models
                 string op = "";
                 switch (m_oMbFormData.FormTables[tName].Flds(fName).BaseType)
                 {
-                    case CESEnum_BaseType.Image:
+                    case CESEnum_BaseType.esBaseTypePic:
                         op = "InsertImage";
                         break;
-                    case CESEnum_BaseType.File:
+                    case CESEnum_BaseType.esBaseTypeLink:
                         op = "InsertFile";
                         break;
                 }
@@ -1398,7 +1398,7 @@ namespace EsWeb.Models
                 if (data == null) data = new DataRequestCalToMb();
                 if (!innerBook.ProcFileWithExistsFile(baseBookRepo, op, fldSpec, fileSpec, fileName, "0", "", data, displayName))
                 {
-                    this.SetErr(innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr(innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 SetFldValue(fileNo, rtfId, rowIndex, WebUtility.ToVirtualPath(fileSpec));
@@ -1421,11 +1421,11 @@ namespace EsWeb.Models
             {
                 foreach (RtFld fld in dt.Flds())
                 {
-                    if (fld.BaseType == CESEnum_BaseType.Image || fld.BaseType == CESEnum_BaseType.File
-                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.IdCard
-                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.Barcode
-                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.Gps
-                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.Signature
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink
+                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.str
+                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.qrcode
+                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.location
+                        || fld.SpecialBaseType == CESEnum_SpecialBaseType.signature
                         || fld.StdType == 9)
                     {
                         need = true;
@@ -1458,7 +1458,7 @@ namespace EsWeb.Models
                 DataDynamicListToMb data = innerBook.GetDynamicInfo(baseBookRepo, rtfId, sh, r, c);
                 if (data == null)
                 {
-                    this.SetErr(innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr(innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 stdName = data.sn;
@@ -1507,7 +1507,7 @@ namespace EsWeb.Models
                 fld.UiProp.Init((int)fld.SpecialBaseType, f.s, "", 0);
                 fld.UiProp.Dvt = f.dvt;
                 fld.UiProp.Fpb = f.fpb;
-                fld.UseTypeOf2dBarcode = f.s == 6 ? CesEnum_UseTypeOf2dBarcode.Scan : CesEnum_UseTypeOf2dBarcode.None;
+                fld.UseTypeOf2dBarcode = f.s == 6 ? CesEnum_UseTypeOf2dBarcode.kUseTypeIsDecode : CesEnum_UseTypeOf2dBarcode.kUseTypeUnknow;
                 formT.AddField(fld);
             }
 
@@ -1567,13 +1567,13 @@ namespace EsWeb.Models
                     string fName = fld.FldName;
                     // Date fields can arrive as OLE Automation serial numbers, such as 45000.5.
                     // These are changed to the server's culture date string before storing.
-                    if (fld.BaseType == CESEnum_BaseType.DateTime && Util.IsNumeric(cell.v))
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypeDate && Util.IsNumeric(cell.v))
                     {
                         double d = 0d;
                         if (double.TryParse(cell.v, out d)) cell.v = DateTime.FromOADate(d).ToString();
                     }
                     // File fields with no source path use the display text as their source.
-                    string src = (!String.IsNullOrEmpty(cell.src) || fld.BaseType != CESEnum_BaseType.File) ? cell.src : cell.txt;
+                    string src = (!String.IsNullOrEmpty(cell.src) || fld.BaseType != CESEnum_BaseType.esBaseTypeLink) ? cell.src : cell.txt;
                     formT.SetFldValue(cell.v, fName, recIdx, src);
                     formT.SetFldUiProp(fName, recIdx, uiProp);
                 }
@@ -1659,10 +1659,10 @@ namespace EsWeb.Models
             stepC = 0;
             switch (style)
             {
-                case CESEnum_RtTableLayout.Downward:
+                case CESEnum_RtTableLayout.ByRow:
                     stepR = 1;
                     break;
-                case CESEnum_RtTableLayout.Rightward:
+                case CESEnum_RtTableLayout.ByCol:
                     stepC = 1;
                     break;
                 case CESEnum_RtTableLayout.Cross:
@@ -1680,7 +1680,7 @@ namespace EsWeb.Models
                 DataAddRowToMb data = innerBook.AddRow(baseBookRepo, rttId, crossTabInput, num);
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.AddEmptyRow: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.AddEmptyRow: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     throw new Exception(this.ErrInfo.ToString());
                 }
                 _DealRtnDataFormESWebCore_AddRow(data, rttId, crossTabInput);
@@ -2259,7 +2259,7 @@ namespace EsWeb.Models
 
                 IESFormTable dt = m_oMbFormData.FormTables[m_oMbFormData.GetTableNameByRttId(rttId)];
                 // For file fields, the display text stands in when no source path comes back.
-                if (dt.Flds(dt.FldName(rtfId)).BaseType == CESEnum_BaseType.File && String.IsNullOrEmpty(src))
+                if (dt.Flds(dt.FldName(rtfId)).BaseType == CESEnum_BaseType.esBaseTypeLink && String.IsNullOrEmpty(src))
                 {
                     src = (item.ContainsKey("txt") && item["txt"] != null) ? item["txt"].ToString() : "";
                 }
@@ -2398,7 +2398,7 @@ namespace EsWeb.Models
                 DataUsersInfoToMb data = innerBook.GetUserList(type, cls, position);
                 if (data == null)
                 {
-                    this.SetErr("MbForm.GetUserList: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.GetUserList: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return rtn;
                 }
                 rtn = data.ToJson();
@@ -2421,7 +2421,7 @@ namespace EsWeb.Models
             WebBookRepo baseBookRepo = innerBook.GetBaseBook(m_oMbFormProp.kk, sParams);
             if (!innerBook.BackWorkItem(baseBookRepo, stateBase, ref errNumber, ref errDesc))
             {
-                this.SetErr(errDesc, errNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr(errDesc, errNumber, CESEnum_ErrType.DBErr);
                 return false;
             }
             return true;
@@ -2441,9 +2441,9 @@ namespace EsWeb.Models
                 data = innerBook.OpenLink(baseBookRepo, rtfId, rng.r1, rng.c1, rowIndex);
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.OpenLink: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.OpenLink: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                 }
-                else if (data.iLinkType != Enum_LinkType.Url)
+                else if (data.iLinkType != Enum_LinkType.eLinkToURL)
                 {
                     linkRtId = data.sRtId;
                 }
@@ -2454,7 +2454,7 @@ namespace EsWeb.Models
             }
             catch (Exception)
             {
-                this.SetErr("MbForm.OpenLink: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                this.SetErr("MbForm.OpenLink: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
             }
             Hashtable rtn = data == null ? new Hashtable() : data.ToJson();
             rtn.Add("err", innerBook.err().ErrNumber);
@@ -2474,7 +2474,7 @@ namespace EsWeb.Models
                 if (String.IsNullOrEmpty(linkno)) return true;
                 if (innerBook.err().ErrNumber != 0)
                 {
-                    this.SetErr("MbForm.DownloadLinkFile: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.ConnErr);
+                    this.SetErr("MbForm.DownloadLinkFile: " + innerBook.err().ErrDescription, innerBook.err().ErrNumber, CESEnum_ErrType.DBErr);
                     return false;
                 }
                 innerBook.DownloadLinkFile(linkno, ref src);

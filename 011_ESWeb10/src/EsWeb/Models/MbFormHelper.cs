@@ -91,7 +91,7 @@ namespace EsWeb.Models
 
 		public MbChart chart = new MbChart();
 
-		public Enum_MbInventoryItemAdvShowType typ = Enum_MbInventoryItemAdvShowType.EnToolItemAdvShow;
+		public Enum_MbInventoryItemAdvShowType typ = Enum_MbInventoryItemAdvShowType.isTextTile;
 
 		public SwitchOpt switchOpt = null;
 
@@ -168,7 +168,7 @@ namespace EsWeb.Models
 			this.label = label;
 			// In a multi-record grid table, the EnGreetLead head mark is shown as EnSelectLead.
 			// All other marks pass through unchanged.
-			this.mark = rtt.Style == CESEnum_TabStyle.EnMutiRecordGrid &&
+			this.mark = rtt.Style == CESEnum_TabStyle.byRow &&
 			            rtf.HeadMark == (int) CESEnum_FldHeadMark.EnGreetLead
 				? (int) CESEnum_FldHeadMark.EnSelectLead
 				: rtf.HeadMark;
@@ -181,7 +181,7 @@ namespace EsWeb.Models
 			this.stdId = _stdId;
 			this.stdType = (int) rtf.StdType;
 			this.sty = _sty;
-            this.typ = Enum_MbInventoryItemAdvShowType.EnToolItemAdvShow;
+            this.typ = Enum_MbInventoryItemAdvShowType.isTextTile;
 			this.v = "";
 			this.txt = "";
 			this.chartId = 0;
@@ -213,9 +213,9 @@ namespace EsWeb.Models
 			this.notNull = false;
 			this.options = new List<object>();
 			this.stdId = ri.StdId;
-			this.stdType = (int) CESEnum_StdType.EnStdObj;
+			this.stdType = (int) CESEnum_StdType.stdFormControl;
 			this.sty = "";
-			this.typ = Enum_MbInventoryItemAdvShowType.EnToolItemAdvShow;
+			this.typ = Enum_MbInventoryItemAdvShowType.isTextTile;
 			this.v = "";
 			this.chartId = 0;
 			this.chart = new MbChart();
@@ -546,13 +546,13 @@ namespace EsWeb.Models
 			switch (partLayout)
 			{
 				case "vertical":
-					return Enum_RangeFldTitlePos.TopBottom;
+					return Enum_RangeFldTitlePos.top;
 				case "horizontal":
-					return Enum_RangeFldTitlePos.LeftRight;
+					return Enum_RangeFldTitlePos.left;
 				case "hide":
-					return Enum_RangeFldTitlePos.Hide;
+					return Enum_RangeFldTitlePos.hide;
 				default:
-					return Enum_RangeFldTitlePos.InGridAuto;
+					return Enum_RangeFldTitlePos.sys;
 			}
 		}
 
@@ -564,11 +564,11 @@ namespace EsWeb.Models
 		{
 			switch (fldTitlePos)
 			{
-				case Enum_RangeFldTitlePos.TopBottom:
+				case Enum_RangeFldTitlePos.top:
 					return "vertical";
-				case Enum_RangeFldTitlePos.LeftRight:
+				case Enum_RangeFldTitlePos.left:
 					return "horizontal";
-				case Enum_RangeFldTitlePos.Hide:
+				case Enum_RangeFldTitlePos.hide:
 					return "hide";
 				default:
 					return "";
@@ -659,7 +659,7 @@ namespace EsWeb.Models
                     foreach (var rtf in ft.Flds().Where(x => x.RtfId != excepRtfId))
                     {
                         fieldName = "F" + rtf.RtfId;
-                        if (rtf.SpecialBaseType != CESEnum_SpecialBaseType.EnAttchFile && rtf.BaseType != CESEnum_BaseType.EnGuid)
+                        if (rtf.SpecialBaseType != CESEnum_SpecialBaseType.file && rtf.BaseType != CESEnum_BaseType.esBaseTypeString)
                         {
                             if (form.AllKeys.Contains(fieldName))
                             {
@@ -686,7 +686,7 @@ namespace EsWeb.Models
                     {
                         fieldName = "F" + rtf.RtfId;
 
-                        if (rtf.SpecialBaseType != CESEnum_SpecialBaseType.EnAttchFile && rtf.BaseType != CESEnum_BaseType.EnGuid)
+                        if (rtf.SpecialBaseType != CESEnum_SpecialBaseType.file && rtf.BaseType != CESEnum_BaseType.esBaseTypeString)
                         {
                             // For a multi-record row, the plain key wins. Otherwise the
                             // row-suffixed key, such as "F12-3", is tried.

@@ -162,18 +162,18 @@ namespace EsWeb.Models
         {
             switch (baseType)
             {
-                case CESEnum_BaseType.Integer:
+                case CESEnum_BaseType.esBaseTypeNum:
                     return CLDBCommon.ESDataTypes.BIGINT;
-                case CESEnum_BaseType.FloatNum:
-                case CESEnum_BaseType.Money:
+                case CESEnum_BaseType.esBaseTypeNum:
+                case CESEnum_BaseType.esBaseTypeNum:
                     return CLDBCommon.ESDataTypes.Number;
-                case CESEnum_BaseType.Date:
+                case CESEnum_BaseType.esBaseTypeDate:
                     return CLDBCommon.ESDataTypes.DATE;
-                case CESEnum_BaseType.MixedString:
+                case CESEnum_BaseType.esBaseTypeString:
                     break;
-                case CESEnum_BaseType.TrueOrFalse:
+                case CESEnum_BaseType.esBaseTypeNum:
                     break;
-                case CESEnum_BaseType.RichText:
+                case CESEnum_BaseType.esBaseTypeNText:
                     break;
                 default:
                     break;
@@ -319,24 +319,24 @@ namespace EsWeb.Models
                     return "";
                 }
                 var value = m_oDt[i][fldName].ToString();
-                if (m_oTable.Flds(fldName).BaseType == CESEnum_BaseType.Date)
+                if (m_oTable.Flds(fldName).BaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     if (value != "")
                     {
                         DateTime date = Convert.ToDateTime(value);
                         switch (m_oTable.Flds(fldName).TimeFmt)
                         {
-                            case CESEnum_TimeFmt.FullTime:
-                            case CESEnum_TimeFmt.FullTimeWithSeconds:
+                            case CESEnum_TimeFmt.DateTime:
+                            case CESEnum_TimeFmt.DateTime:
                                 // Date fields are reformatted for display. For example, 2020-01-05
                                 // 14:03:00 with FullTime becomes "2020-01-05" plus the current
                                 // culture's long time form.
                                 value = date.ToString("yyyy-MM-dd") + ' ' + date.ToLongTimeString();
                                 break;
-                            case CESEnum_TimeFmt.OnlyDate:
+                            case CESEnum_TimeFmt.pureDate:
                                 value = date.ToString("yyyy-MM-dd");
                                 break;
-                            case CESEnum_TimeFmt.OnlyTime:
+                            case CESEnum_TimeFmt.pureTime:
                                 value = date.ToLongTimeString();
                                 break;
                             default:
@@ -653,7 +653,7 @@ namespace EsWeb.Models
             {
                 return false;
             }
-            if(this.m_oFuncInfo.WaterMarkingUseType == CESEnum_WaterMarkingUseType.NONE)
+            if(this.m_oFuncInfo.WaterMarkingUseType == CESEnum_WaterMarkingUseType.noUse)
             {
                 return false;
             }
@@ -674,7 +674,7 @@ namespace EsWeb.Models
         {
             m_oProp.ScenarioShowType = m_oScenario.ShowType;
             m_oProp.ScenarioLayout = m_oScenario.Layout;
-            if (m_oProp.ScenarioLayout == Enum_ScenarioLayout.FollowSysSetting)
+            if (m_oProp.ScenarioLayout == Enum_ScenarioLayout.inherit)
             {
                 // "FollowSysSetting" is resolved here, once per view, from the per-database app
                 // setting. After _Init, ScenarioLayout never holds FollowSysSetting.

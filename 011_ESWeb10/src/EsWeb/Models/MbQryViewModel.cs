@@ -51,7 +51,7 @@ namespace EsWeb.Models
             // A watermark applies only when one is configured, it is not None, its use range
             // contains "2", and watermark data exists.
             if (m_oFuncInfo == null) return false;
-            if (m_oFuncInfo.WaterMarkingUseType == CESEnum_WaterMarkingUseType.None) return false;
+            if (m_oFuncInfo.WaterMarkingUseType == CESEnum_WaterMarkingUseType.noUse) return false;
             if (m_oFuncInfo.WaterMarkingUseRange.IndexOf("2") < 0) return false;
             if (m_oFuncInfo.ESWaterMarking == null) return false;
             return true;

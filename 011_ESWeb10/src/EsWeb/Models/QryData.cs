@@ -282,7 +282,7 @@ namespace EsWeb.Models
             var qry = repo.GetOne(qryId);
             // Only the rows of sub-table dtId are read for record rcId, filtered by the XML in
             // dataFilter.
-            IESRecordset rs = repo.GetData(qry, ref cnt, ref msg, 0, 1, dataFilter, "", false, "", CESEnum_OrdType.ASC, "", 0, dtId, "", rcId);
+            IESRecordset rs = repo.GetData(qry, ref cnt, ref msg, 0, 1, dataFilter, "", false, "", CESEnum_OrdType.eOrderByAsc, "", 0, dtId, "", rcId);
             return rs;
         }
 
@@ -327,7 +327,7 @@ namespace EsWeb.Models
                         dataFld.SpecialBaseType = f.SpecialBaseType;
                         // Picture and link fields are locked for input. A hidden field is set to
                         // hidden afterwards, so hidden wins when both apply.
-                        if (f.BaseType == CESEnum_BaseType.ESPICTURE || f.BaseType == CESEnum_BaseType.ESLINK)
+                        if (f.BaseType == CESEnum_BaseType.esBaseTypePic || f.BaseType == CESEnum_BaseType.esBaseTypeLink)
                         {
                             dataFld.UiProp.InputDsType = CESEnum_InputDsType.locked;
                         }
@@ -339,7 +339,7 @@ namespace EsWeb.Models
                         
                         // A linked field gets the tag "dtId:fldId", for example "12:5" for field 5
                         // of sub-table 12. The client sends these two ids back to OpenLink.
-                        dataFld.UiProp.Link = f.LinkType == Enum_LinkType.LNK_NONE ? "" : (new StringBuilder(subTab.DtId.ToString())).Append(':').Append(f.FldId).ToString();
+                        dataFld.UiProp.Link = f.LinkType == Enum_LinkType.enolink ? "" : (new StringBuilder(subTab.DtId.ToString())).Append(':').Append(f.FldId).ToString();
                         t.AddField(dataFld);
                     }
 
@@ -368,13 +368,13 @@ namespace EsWeb.Models
                         {
                             string urlPath = "";
                             t.Flds(ii).UiProp.Readonly = true;
-                            if (t.Flds(ii).BaseType == CESEnum_BaseType.ESPICTURE)
+                            if (t.Flds(ii).BaseType == CESEnum_BaseType.esBaseTypePic)
                             {
                                 urlPath = this.GetPicFldPath(rs.get_fields(ii).ToString());
                             }
 
                             string val = rs.get_fields(ii) == null ? "" : rs.get_fields(ii).ToString();
-                            if (t.Flds(ii).BaseType == CESEnum_BaseType.ESLINK)
+                            if (t.Flds(ii).BaseType == CESEnum_BaseType.esBaseTypeLink)
                             {
                                 if (!string.IsNullOrEmpty(val))
                                 {
@@ -438,7 +438,7 @@ namespace EsWeb.Models
                 {
                     this.SetErr("ESQry.OpenLink: " + ef3Funcs.err().ErrDescription, ef3Funcs.err().ErrNumber);
                 }
-                else if (open.iLinkType != Enum_LinkType.LNK_PIC)
+                else if (open.iLinkType != Enum_LinkType.eLinkToURL)
                 {
                     linkRtId = open.sRtId;
                 }

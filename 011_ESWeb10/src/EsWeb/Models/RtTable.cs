@@ -368,27 +368,27 @@ namespace EsWeb.Models
 
             switch ((CESEnum_SpecialBaseType)specialBaseType)
             {
-                case CESEnum_SpecialBaseType.AddressOfChina:
+                case CESEnum_SpecialBaseType.addr:
                     InputDsType = CESEnum_InputDsType.address;
                     break;
-                case CESEnum_SpecialBaseType.SpatialPoint:
+                case CESEnum_SpecialBaseType.location:
                     InputDsType = CESEnum_InputDsType.location;
                     break;
-                case CESEnum_SpecialBaseType.GifImageFile:
+                case CESEnum_SpecialBaseType.pic:
                     InputDsType = CESEnum_InputDsType.img;
                     break;
-                case CESEnum_SpecialBaseType.Barcodes2d:
+                case CESEnum_SpecialBaseType.qrcode:
                     this.InputDsType = CESEnum_InputDsType.qrcode;
                     break;
 
-                case CESEnum_SpecialBaseType.Signature:
+                case CESEnum_SpecialBaseType.signature:
                     this.InputDsType = CESEnum_InputDsType.signature;
                     break;
 
-                case CESEnum_SpecialBaseType.BigCLOBFile:
+                case CESEnum_SpecialBaseType.file:
                     this.InputDsType = CESEnum_InputDsType.file;
                     break;
-                case CESEnum_SpecialBaseType.BigCLOBFiles:
+                case CESEnum_SpecialBaseType.files:
                     this.InputDsType = CESEnum_InputDsType.files;
                     break;
 

@@ -480,7 +480,7 @@ namespace EsWeb.Models
             // because it belongs to no user session.
             m_oStaticConn.loginInfo.sesId = "a00000";
             m_oStaticConn.loginInfo.appNo = 2;
-            m_oStaticConn.loginInfo.loginType = CESEnum_LoginType.ESESWeb;
+            m_oStaticConn.loginInfo.loginType = CESEnum_LoginType.logESWeb;
             m_oStaticConn.isWeb = true;
         }
 
@@ -792,7 +792,7 @@ namespace EsWeb.Models
             //Mozilla/5.0 (Linux; U; Android 2.3.4; zh-cn; HTC_WildfireS_A510e Build/GRJ22) AppleWebKit/530.17 (KHTML, like Gecko) Version/4.0 Mobile Safari/530.17
             //Mozilla/5.0 (iPad; CPU OS 6_1 like Mac OS X) AppleWebKit/536.26 (KHTML, like Gecko) Version/6.0 Mobile/10B142 Safari/8536.25
 
-            CESEnum_LoginType iType = CESEnum_LoginType.ESBrowser;
+            CESEnum_LoginType iType = CESEnum_LoginType.logESWeb;
             string sUserAgent = "";
             // A null or empty agent leaves every flag false and the type ESBrowser.
             if (!string.IsNullOrEmpty(pUserAgent))
@@ -820,27 +820,27 @@ namespace EsWeb.Models
             // returned so callers can tell these cases apart.
             if (bFromWx || bFromDing)
             {
-                iType = CESEnum_LoginType.ESBrowser;
+                iType = CESEnum_LoginType.logESWeb;
                 if (bFromWXmini)
                 {
-                    iType = CESEnum_LoginType.ESEAppWeixin;
+                    iType = CESEnum_LoginType.logWx;
                 }
             }
             else if (bFromAndroid)
             {
-                iType = CESEnum_LoginType.ESEAppAndroid;
+                iType = CESEnum_LoginType.logAndroid;
             }
             else if (bFromIOS)
             {
-                iType = CESEnum_LoginType.ESEAppIOS;
+                iType = CESEnum_LoginType.logIOS;
             }
             else if (bFromFs)
             {
-                iType = CESEnum_LoginType.ESEAppFeishu;
+                iType = CESEnum_LoginType.logFs;
             }
             else
             {
-                iType = CESEnum_LoginType.ESBrowser;
+                iType = CESEnum_LoginType.logESWeb;
             }
 
             return new TLoginFrom

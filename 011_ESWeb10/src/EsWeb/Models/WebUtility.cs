@@ -437,7 +437,7 @@ namespace EsWeb.Models
     {
         // Fixed defaults fill the remaining parameters of the full AddField overload. Only name,
         // alias, type, length and key vary.
-        tbl.AddField(fldName, dataType, "", fldAlias, strLen, isPk, CESEnum_SysId.CES_Normal, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+        tbl.AddField(fldName, dataType, "", fldAlias, strLen, isPk, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
 
 
     }

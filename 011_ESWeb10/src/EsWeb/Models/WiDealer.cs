@@ -325,7 +325,7 @@ namespace EsWeb.Models
             {
                 if (false == EsWebCore.BackWis(this.thisConn, wiIds, data, rtId, rcIds, ref errCode, ref errInfo))
                 {
-                    this.SetErr(errInfo, errCode, CESEnum_ErrType.user_define);
+                    this.SetErr(errInfo, errCode, CESEnum_ErrType.Customed);
                     return false;
                 }
                 return true;
@@ -333,7 +333,7 @@ namespace EsWeb.Models
 
             if (false == EsWebCore.DealWis(thisConn, wiIds, data, rtId, rcIds, ref errCode, ref errInfo))
             {
-                this.SetErr(errInfo, errCode, CESEnum_ErrType.user_define);
+                this.SetErr(errInfo, errCode, CESEnum_ErrType.Customed);
                 return false;
             }
             return true;

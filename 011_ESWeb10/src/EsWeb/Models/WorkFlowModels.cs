@@ -246,21 +246,21 @@ namespace EsWeb.Models
             tkDLt.IfDeadLine = tkDLf.IfDeadLine;
             switch (tkDLt.IfDeadLine)
             {
-                case CESEnum_wfdlType.TimeInterval:
+                case CESEnum_wfdlType.Interval:
                     tkDLt.TdUnit = tkDLf.TdUnit;
                     tkDLt.TdNum = tkDLf.TdNum;
                     break;
-                case CESEnum_wfdlType.Time:
+                case CESEnum_wfdlType.timePoint:
                     tkDLt.DlTime = tkDLf.DlTime;
                     break;
-                case CESEnum_wfdlType.TimeRange:
+                case CESEnum_wfdlType.IvAndTp:
                     tkDLt.TdUnit = tkDLf.TdUnit;
                     tkDLt.TdNum = tkDLf.TdNum;
                     tkDLt.DlTime = tkDLf.DlTime;
                     tkDLt.DlDay = tkDLf.DlDay;
                     tkDLt.DlWk = tkDLf.DlWk;
                     break;
-                case CESEnum_wfdlType.TimeField:
+                case CESEnum_wfdlType.fldtime:
                     for (int i = 0; i < taskt.Flds.Count; i++)
                     {
                         if (tkDLf.DlRtfId == taskt.Flds[i].RtfId)
@@ -271,13 +271,13 @@ namespace EsWeb.Models
                     }
                     if (!bRtf)
                     {
-                        tkDLt.IfDeadLine = CESEnum_wfdlType.Null;
+                        tkDLt.IfDeadLine = CESEnum_wfdlType.noDeadline;
                     }
                     break;
             }
             // Reminders are always switched off on the copy, though the reminder unit and count
             // are still copied.
-            tkDLt.IfRemind = CESEnum_wfrmdManner.Null;
+            tkDLt.IfRemind = CESEnum_wfrmdManner.noRemind;
             tkDLt.ReUnit = tkDLf.ReUnit;
             tkDLt.RmdNum = tkDLf.RmdNum;
             tkDLt.AutoCommit = tkDLf.AutoCommit;
@@ -325,7 +325,7 @@ namespace EsWeb.Models
 
             tkAuhtt.AuthType = tkAuhtf.AuthType;
             tkAuhtt.ExceptCom = tkAuhtf.ExceptCom; //例外人员里包含的人，复制时要去掉
-            if (tkAuhtf.AuthType == CESEnum_wfAuthType.AllPersion) return;
+            if (tkAuhtf.AuthType == CESEnum_wfAuthType.None) return;
 
             string fldIdList = "";
             for (int i = 0; i < tkAuhtf.Scopes.Count; i++)
@@ -337,14 +337,14 @@ namespace EsWeb.Models
                 tempAutht.ScopeType = tempAuthf.ScopeType;
                 switch (tempAutht.ScopeType)
                 {
-                    case CESEnum_wfScopeType.Computer:
+                    case CESEnum_wfScopeType.byField:
                         tempAutht.RoleDisp = tempAuthf.RoleDisp;
                         break;
-                    case CESEnum_wfScopeType.Author: //取经办人
+                    case CESEnum_wfScopeType.Actor: //取经办人
                         tempAutht.ActorType = tempAuthf.ActorType; //角色类型
                         tempAutht.RoleDisp = "";
                         break;
-                    case CESEnum_wfScopeType.Other:
+                    case CESEnum_wfScopeType.job:
                         // Keeps only the field ids that also exist in the target step. If none
                         // match, the scope is dropped.
                         string[] arradd = tempAuthf.RtfIds.Split(',');
@@ -367,7 +367,7 @@ namespace EsWeb.Models
                             tempAutht.RtfIds = fldIdList.Substring(1);
                             tempAutht.RtfMeaning = tempAuthf.RtfMeaning;
                             tempAutht.RoleDisp = "";
-                            tempAutht.ActorType = CESEnum_wftActorType.Null;
+                            tempAutht.ActorType = CESEnum_wftActorType.sender;
                         }
                         break;
                 }

@@ -110,7 +110,7 @@ namespace EsWeb.Utility
                         var tab = rtts[i];
                         // Only VSTAB tables are scanned, so fields of other table styles stay
                         // unreplaced.
-                        if (tab.Style == CESEnum_TabStyle.VSTAB)
+                        if (tab.Style == CESEnum_TabStyle.byCol)
                         {
                             for (int j = 0; j < tab.Fields.Count; j++)
                             {
@@ -151,7 +151,7 @@ namespace EsWeb.Utility
             // are recorded, and the Excel file is kept.
             if (pdfFiles != null)
             {
-                if (type == CESEnum_ExportFileType.expf_PDF || type == CESEnum_ExportFileType.expf_PDF_EXCEL)
+                if (type == CESEnum_ExportFileType.PdfOnly || type == CESEnum_ExportFileType.All)
                 {
                     string absFile = path + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(name) + ".pdf";
                     // Dictionary.Add throws if the same source file is queued twice.
@@ -160,7 +160,7 @@ namespace EsWeb.Utility
             }
             else
             {
-                if (type == CESEnum_ExportFileType.expf_PDF || type == CESEnum_ExportFileType.expf_PDF_EXCEL)
+                if (type == CESEnum_ExportFileType.PdfOnly || type == CESEnum_ExportFileType.All)
                 {
                     string absFile = path + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(name) + ".pdf";
 
@@ -168,7 +168,7 @@ namespace EsWeb.Utility
                 }
                 // For combined exports the Excel file is removed only after the PDF has been
                 // written from it.
-                if (type == CESEnum_ExportFileType.expf_PDF_EXCEL)
+                if (type == CESEnum_ExportFileType.All)
                 {
                     File.Delete(path + Path.DirectorySeparatorChar + name + Path.GetExtension(tmpFile));
                 }

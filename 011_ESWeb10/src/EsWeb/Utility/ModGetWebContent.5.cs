@@ -45,17 +45,7 @@ namespace EsWeb.Utility
             CESMedium = -4138,
             CESHairline = 1,
             CESThin = 2,
-            CESThick = 4,
-            // Other spellings of these members in the web site (EsWeb).
-            line1 = CESContinuous,
-            xlContinuous = CESContinuous,
-            xlDash = CESDash,
-            xlLongDash = CESDash,
-            xlDashDot = CESDashDot,
-            xlLongDashDot = CESDashDot,
-            xlDashDotDot = CESDashDotDot,
-            xlLongDashDotDot = CESDashDotDot,
-            xlDot = CESDot,
+            CESThick = 4
         }
 
         private struct tArea

@@ -58,8 +58,8 @@ namespace EsWeb.Utility
         /// </summary>
         private static Dictionary<LineStyleType, CESLineStyle> LineStyleTypeDic = new Dictionary<LineStyleType, CESLineStyle>()
 		                                                          {
-		                                                          	{LineStyleType.Square, CESLineStyle.xlDot},
-		                                                          	{LineStyleType.Dot, CESLineStyle.xlDot},{LineStyleType.Dash, CESLineStyle.xlDash},{LineStyleType.DashDot, CESLineStyle.xlDashDot},{LineStyleType.DashDotDot, CESLineStyle.xlDashDotDot},{LineStyleType.Solid, CESLineStyle.xlContinuous},{LineStyleType.LongDashDotDot, CESLineStyle.xlLongDashDotDot},{LineStyleType.LongDash, CESLineStyle.xlLongDash},{LineStyleType.LongDashDot, CESLineStyle.xlLongDashDot}
+		                                                          	{LineStyleType.Square, CESLineStyle.CESDot},
+		                                                          	{LineStyleType.Dot, CESLineStyle.CESDot},{LineStyleType.Dash, CESLineStyle.CESDash},{LineStyleType.DashDot, CESLineStyle.CESDashDot},{LineStyleType.DashDotDot, CESLineStyle.CESDashDotDot},{LineStyleType.Solid, CESLineStyle.CESContinuous},{LineStyleType.LongDashDotDot, CESLineStyle.CESDashDotDot},{LineStyleType.LongDash, CESLineStyle.CESDash},{LineStyleType.LongDashDot, CESLineStyle.CESDashDot}
 		                                                          };
 
         /// <summary>
@@ -72,20 +72,20 @@ namespace EsWeb.Utility
 		                                                     	{ExcelChartType.Area_Stacked, XlChartType.xlAreaStacked},
 		                                                     	{ExcelChartType.Area_Stacked_100, XlChartType.xlAreaStacked100},
 		                                                     	{ExcelChartType.Bar_Clustered, XlChartType.xlBarClustered},
-		                                                     	{ExcelChartType.Bar_Clustered_3D, XlChartType.xlBarClustered3D},
+		                                                     	{ExcelChartType.Bar_Clustered_3D, XlChartType.xl3DBarClustered},
 		                                                     	{ExcelChartType.Bar_Stacked, XlChartType.xlBarStacked},
 		                                                     	{ExcelChartType.Bar_Stacked_100, XlChartType.xlBarStacked100},
-		                                                     	{ExcelChartType.Bar_Stacked_100_3D, XlChartType.xlBarStacked1003D},
+		                                                     	{ExcelChartType.Bar_Stacked_100_3D, XlChartType.xl3DBarStacked100},
 		                                                     	{ExcelChartType.Bar_Stacked_Cylinder, XlChartType.xlCylinderBarStacked},
 		                                                     	{ExcelChartType.Bar_Stacked_Cylinder_100, XlChartType.xlCylinderBarStacked100},
 		                                                     	{ExcelChartType.Column_Clustered, XlChartType.xlColumnClustered},
-		                                                     	{ExcelChartType.Column_Clustered_3D, XlChartType.xlColumnClustered3D},
+		                                                     	{ExcelChartType.Column_Clustered_3D, XlChartType.xl3DColumnClustered},
 		                                                     	{ExcelChartType.Column_Clustered_Cone, XlChartType.xlConeColClustered},
 		                                                     	{ExcelChartType.Column_Clustered_Cylinder, XlChartType.xlCylinderColClustered},
 		                                                     	{ExcelChartType.Column_Clustered_Parimid, XlChartType.xlPyramidColClustered},
 		                                                     	{ExcelChartType.Column_Stacked, XlChartType.xlColumnStacked},
 		                                                     	{ExcelChartType.Column_Stacked_100, XlChartType.xlColumnStacked100},
-		                                                     	{ExcelChartType.Column_Stacked_100_3D, XlChartType.xlColumnStacked1003D},
+		                                                     	{ExcelChartType.Column_Stacked_100_3D, XlChartType.xl3DColumnStacked100},
 		                                                     	{ExcelChartType.Column_Stacked_Cone, XlChartType.xlConeColStacked},
 		                                                     	{ExcelChartType.Column_Stacked_Cone_100, XlChartType.xlConeColStacked100},
 		                                                     	{ExcelChartType.Column_Stacked_Cylinder, XlChartType.xlCylinderColStacked},
@@ -109,7 +109,7 @@ namespace EsWeb.Utility
 		                                                     	{ExcelChartType.Radar_Filled, XlChartType.xlRadar},
 		                                                     	{ExcelChartType.Line_Markers, XlChartType.xlLineMarkers},
 		                                                     	{ExcelChartType.Line_Markers_Stacked, XlChartType.xlLineMarkersStacked},
-		                                                     	{ExcelChartType.Line_Markers_Stacked_100, XlChartType.xlLineMarkersStacked100},
+		                                                     	{ExcelChartType.Line_Markers_Stacked_100, XlChartType.xlLIneMarkersStacked100},
 		                                                     	{ExcelChartType.Line_Stacked, XlChartType.xlLineStacked},
 		                                                     	{ExcelChartType.Line_Stacked_100, XlChartType.xlLineStacked100},
 		                                                     	{ExcelChartType.Pie, XlChartType.xlDoughnut},

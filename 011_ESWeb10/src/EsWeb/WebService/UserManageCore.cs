@@ -157,7 +157,7 @@ namespace EsWeb.WebService
                             throw new Exception(repo.ErrDescription);
                         }
 
-                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.Login);
+                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.esbylogin);
                         if (u == null)
                         {
                             throw new Exception(repo.ErrDescription);
@@ -230,7 +230,7 @@ namespace EsWeb.WebService
                         ESUserRepo repo = new ESUserRepo();
                         repo.Connect(GetSt(dbArr[i]), "", "");
 
-                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.Login);
+                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.esbylogin);
                         if (u == null)
                         {
                             throw new Exception(repo.ErrDescription);
@@ -295,13 +295,13 @@ namespace EsWeb.WebService
                         ESUserRepo repo = new ESUserRepo();
                         repo.Connect(GetSt(dbArr[i]), "", "");
 
-                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.Login);
+                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.esbylogin);
                         if (u == null)
                         {
                             throw new Exception(repo.ErrDescription);
                         }
 
-                        if (!repo.UpdateUserState(u.Id.ToString(), CESEnum_UserState.AccountInvalid))
+                        if (!repo.UpdateUserState(u.Id.ToString(), CESEnum_UserState.stopped))
                         {
                             throw new Exception(repo.ErrDescription);
                         }
@@ -357,13 +357,13 @@ namespace EsWeb.WebService
                         ESUserRepo repo = new ESUserRepo();
                         repo.Connect(GetSt(dbArr[i]), "", "");
 
-                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.Login);
+                        ESUser u = repo.GetOne(input.requestInfo.UserLogin, CESEnum_KeyName.esbylogin);
                         if (u == null)
                         {
                             throw new Exception(repo.ErrDescription);
                         }
 
-                        if (!repo.UpdateUserState(u.Id.ToString(), CESEnum_UserState.Normal))
+                        if (!repo.UpdateUserState(u.Id.ToString(), CESEnum_UserState.normal))
                         {
                             throw new Exception(repo.ErrDescription);
                         }

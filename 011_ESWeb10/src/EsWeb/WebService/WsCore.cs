@@ -278,7 +278,7 @@ namespace EsWeb.WebService
 
             ESUserRepo uRepo = new ESUserRepo();
             uRepo.Connect(this.st, "", "");
-            ESUser user = uRepo.GetOne(loginName, CESEnum_KeyName.esKN_LoginName, null, false, false, false, false, "UserId");
+            ESUser user = uRepo.GetOne(loginName, CESEnum_KeyName.esbylogin, null, false, false, false, false, "UserId");
             if (uRepo.ErrNumber != 0) throw new Exception(uRepo.ErrNumber.ToString()+ uRepo.ErrDescription);
 
             int userId = user.Id;
@@ -325,7 +325,7 @@ namespace EsWeb.WebService
         {
             cTmpRepo tRepo = new cTmpRepo();
             tRepo.Connect(st, "", "");
-            cTmp tmp = tRepo.GetOne(rtName, CESEnum_KeyName.esKN_Name, false, false);
+            cTmp tmp = tRepo.GetOne(rtName, CESEnum_KeyName.esbyname, false, false);
 
             return tmp;
         }

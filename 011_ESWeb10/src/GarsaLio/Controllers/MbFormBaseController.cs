@@ -150,7 +150,7 @@ namespace EsWeb.Controllers
                                     OrdNum = i + 1,
                                     SysVar = (sysVarOtitle.StartsWith("sysVar.")) ? sysVarOtitle : "",
                                     Title = sysVarOtitle,
-                                    ShowType = ((dicForQueryOneFld[rtIdOffld] <= 0)) ? Enum_MbInventoryItemAdvShowType.Sys : Enum_MbInventoryItemAdvShowType.Normal,
+                                    ShowType = ((dicForQueryOneFld[rtIdOffld] <= 0)) ? Enum_MbInventoryItemAdvShowType.isSysVar : Enum_MbInventoryItemAdvShowType.isField,
                                     HideLabel = 0,
                                     FontSize = 10,
                                     Align = "left",
@@ -165,8 +165,8 @@ namespace EsWeb.Controllers
                         // Every generated item sits in one row as a side list, with titles on top.
                         // Three mapped fields give ColNumEachRow = 3.
                         inventory.ColNumEachRow = inventory.ItemAdvs.Count;
-                        inventory.ShowType = Enum_MbInventoryShowType.SideList;
-                        inventory.FldTitlePos = Enum_RangeFldTitlePos.Top;
+                        inventory.ShowType = Enum_MbInventoryShowType.Normal;
+                        inventory.FldTitlePos = Enum_RangeFldTitlePos.top;
 
                         MbInventoryListRepository invRepo = new MbInventoryListRepository(st,false);
                         invRepo.Save(inventory);
@@ -184,7 +184,7 @@ namespace EsWeb.Controllers
             cESQrys lst = null;
             foreach (cBO t in bos)
             {
-                if (t.ObjType == CESEnum_objType.Qry)
+                if (t.ObjType == CESEnum_objType.objQry)
                 {
                     // The query list is assigned only when a Qry object is first met. The full
                     // list is still loaded above either way.
@@ -273,8 +273,8 @@ namespace EsWeb.Controllers
             MbInventoryList inventory = new MbInventoryList()
             {
                 ColNumEachRow = 1,
-                ShowType = Enum_MbInventoryShowType.List,
-                FldTitlePos = Enum_RangeFldTitlePos.Left,
+                ShowType = Enum_MbInventoryShowType.Normal,
+                FldTitlePos = Enum_RangeFldTitlePos.left,
             };
             //表单清单准备
             inventoryRepo.Save(inventory);
@@ -461,55 +461,55 @@ namespace EsWeb.Controllers
         protected void GetFldBaseTypeAndStyle(ref int bt, ref string sty, ref string fldAliasOrName, ref int stdId, string inputStyle, ESRtField f, string styleFactor = "" )
         {
             sty = inputStyle;
-            CesEnum_UseTypeOf2dBarcode use = CesEnum_UseTypeOf2dBarcode.GetIt;
+            CesEnum_UseTypeOf2dBarcode use = CesEnum_UseTypeOf2dBarcode.kUseTypeIsDecode;
             if (f != null)
             {
-                if (f.SpecialBaseType == CESEnum_SpecialBaseType.AThBarcode)
+                if (f.SpecialBaseType == CESEnum_SpecialBaseType.qrcode)
                 {
                     var barcodeStd = f.FldStdList;
                     use = (from m in barcodeStd select m.UseTypeOf2dBarcode).FirstOrDefault();
                 }
-                if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthPhoneticChinese)
+                if (f.SpecialBaseType == CESEnum_SpecialBaseType.str)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthPhoneticChinese;
+                    bt = (int)CESEnum_SpecialBaseType.str;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AThBarcode)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.qrcode)
                 {
                     // A barcode field becomes a getter (scan) unless its first std entry says
                     // SetIt. With no std entries, FirstOrDefault gives the enum default.
-                    bt = use != CesEnum_UseTypeOf2dBarcode.SetIt ? (int)CESEnum_SpecialBaseType.AThBarcodeGetter : (int)CESEnum_SpecialBaseType.AThBarcode;
+                    bt = use != CesEnum_UseTypeOf2dBarcode.kUseTypeIsEncode ? (int)CESEnum_SpecialBaseType.qrcode : (int)CESEnum_SpecialBaseType.qrcode;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthLocation)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.location)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthLocation;
+                    bt = (int)CESEnum_SpecialBaseType.location;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthMemo)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.str)
                 {
                     bt = 16;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthAttachment)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.file)
                 {
                     bt = 17;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthShape)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.pic)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthShape;
+                    bt = (int)CESEnum_SpecialBaseType.pic;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthTable)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.pic)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthTable;
+                    bt = (int)CESEnum_SpecialBaseType.pic;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthLabel)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.str)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthLabel;
+                    bt = (int)CESEnum_SpecialBaseType.str;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthImage)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.pic)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthImage;
+                    bt = (int)CESEnum_SpecialBaseType.pic;
                 }
-                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.AthSignature)
+                else if (f.SpecialBaseType == CESEnum_SpecialBaseType.signature)
                 {
-                    bt = (int)CESEnum_SpecialBaseType.AthSignature;
+                    bt = (int)CESEnum_SpecialBaseType.signature;
                 }
                 stdId = f.StdId;
                 fldAliasOrName = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
@@ -532,7 +532,7 @@ namespace EsWeb.Controllers
             {
                 if (f == null)
                 {
-                    sty= Util.GetItemSty(CESEnum_SpecialBaseType.AthFld, bt, CESEnum_StdType.AthStr, 0, false);
+                    sty= Util.GetItemSty(CESEnum_SpecialBaseType.file, bt, CESEnum_StdType.stdSignature, 0, false);
                 }
                 else
                 {

@@ -409,7 +409,7 @@ namespace EsWeb.Utility
             // Names that are not letter plus digits, or that have no field definition, throw here.
             // The catch then returns the value unchanged.
             ESRtField rtField = rtTbls.FindFld(int.Parse(fldId.Substring(1)));
-            if (rtField.BaseType != CESEnum_BaseType.JkField)
+            if (rtField.BaseType != CESEnum_BaseType.esBaseTypeString)
                 return v;
 
             using (

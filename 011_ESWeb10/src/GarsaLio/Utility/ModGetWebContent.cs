@@ -104,7 +104,7 @@ namespace EsWeb.Utility
             // the hair style value.
             if (line.LineStyle == LineStyleType.Hair)
             {
-                curStype = (int)CESLineStyle.line1;
+                curStype = (int)CESLineStyle.CESContinuous;
                 weight = 1;
             }
             colorHTML = getHTMLColor(line.Color);
@@ -627,7 +627,7 @@ namespace EsWeb.Utility
                             // the text is not numeric, and the raw value is a serial number.
                             if (!notDateField && MyIsDate(tmp.Text) && !Information.IsNumeric(tmp.Text) && Information.IsNumeric(tmp.Value2))
                             {
-                                oVal.SetAttribute("v", XlCaseBook.F_NumToDate(Convert.ToDouble(tmp.Value2), 0, CESEnum_TimeFmt.None));
+                                oVal.SetAttribute("v", XlCaseBook.F_NumToDate(Convert.ToDouble(tmp.Value2), 0, CESEnum_TimeFmt.DateOrTime));
                             }
                             else
                             {

@@ -62,7 +62,7 @@ namespace ObmeNix.Controllers
                    
                 var repo = new ESUserRepo();
                 repo.Connect(conn);
-                var emp = repo.GetOne(uid, CESEnum_UserFilterType.user_uid);
+                var emp = repo.GetOne(uid, CESEnum_UserFilterType.userName);
 
                 msgTxt = System.Web.HttpUtility.UrlDecode(msgTxt, Encoding.UTF8);
                 if (wx!=null && Pubfunc.CheckImTargetEnable(targetEnable, CESEnum_ImQTargetEnable.wx) && !string.IsNullOrEmpty(emp.WxUserId))

@@ -51,20 +51,6 @@ namespace ESBasic.RuleConfigExp
         eLinkToURL,
         eLinkOptionalRt,
         eLinkToNetDisk,
-        // Other spellings of these members in the web site (EsWeb).
-        Elt_None = enolink,
-        LNK_NONE = enolink,
-        NoLink = enolink,
-        Null = enolink,
-        cotNone = enolink,
-        Template = eLinkToRt,
-        rtLink = eLinkToRt,
-        HyperLink = eLinkToURL,
-        Url = eLinkToURL,
-        lkLink = eLinkToURL,
-        LNK_PIC = eLinkToURL,
-        Option = eLinkOptionalRt,
-        NDisk = eLinkToNetDisk,
     }
 
     public enum Enum_ListApplyTo
@@ -95,26 +81,6 @@ namespace ESBasic.RuleConfigExp
         ListFilter,
         Total,
         ListFilterText,
-        // Other spellings of these members in the web site (EsWeb).
-        Show = Default,
-        Title = Default,
-        Hidden = Default,
-        Hide = Default,
-        NoFilter = Default,
-        Equal = Default,
-        RefBeTrigger = Default,
-        _Filter = ListFilter,
-        Query = ListFilter,
-        Search = ListFilter,
-        SingleSelect = ListFilter,
-        FilterUniqueValue = ListFilter,
-        _Total = Total,
-        Count = Total,
-        ReferStatistics = Total,
-        _Filter2 = ListFilterText,
-        QueryWithText = ListFilterText,
-        Like = ListFilterText,
-        filterLikeValue = ListFilterText,
     }
 
     public enum Enum_MbInventoryItemAdvShowType
@@ -124,25 +90,6 @@ namespace ESBasic.RuleConfigExp
         isTextTile,
         isChart,
         isSysVar,
-        // Other spellings of these members in the web site (EsWeb).
-        Fld = isField,
-        FldAndPart = isField,
-        Item = isField,
-        FromItem = isField,
-        Normal = isField,
-        Nomal = isField,
-        _Base = isField,
-        Advance_Normal = isField,
-        Advance_File = isField,
-        Advance_Image = isField,
-        Distance = isSplitLine,
-        label = isTextTile,
-        EnToolItemAdvShow = isTextTile,
-        Chart = isChart,
-        chart = isChart,
-        Sys = isSysVar,
-        ESScan = isSysVar,
-        GCScan = isSysVar,
     }
 
     public enum Enum_MbInventoryMultiFldArrange
@@ -158,12 +105,6 @@ namespace ESBasic.RuleConfigExp
         Grid,
         Map,
         Adv,
-        // Other spellings of these members in the web site (EsWeb).
-        List = Normal,
-        _DoublePart = Normal,
-        SideList = Normal,
-        MapMode = Map,
-        _MapList = Map,
     }
 
     public enum Enum_MbLinkType
@@ -212,13 +153,6 @@ namespace ESBasic.RuleConfigExp
         top,
         left,
         hide,
-        // Other spellings of these members in the web site (EsWeb).
-        InGridAuto = sys,
-        Top = top,
-        TopBottom = top,
-        Left = left,
-        LeftRight = left,
-        Hide = hide,
     }
 
     public enum Enum_RangeShowType
@@ -228,11 +162,6 @@ namespace ESBasic.RuleConfigExp
         DetailTabShowFlds,
         DetailTabExpanded,
         DetailTabShowList,
-        // Other spellings of these members in the web site (EsWeb).
-        Self = MainTabFlds,
-        Full = MainTabFldExpanded,
-        grid = DetailTabShowList,
-        qry = DetailTabShowFlds,
     }
 
     public enum Enum_RuleFillOp
@@ -242,8 +171,6 @@ namespace ESBasic.RuleConfigExp
         esFillOpSetFormula,
         esFillOpMatchWith,
         esFillOpEditOption,
-        // Other spellings of these members in the web site (EsWeb).
-        cnsOpFrmTotal = esFillOpSetFormula,
     }
 
     /// <summary>
@@ -280,50 +207,6 @@ namespace ESBasic.RuleConfigExp
         /// This jumps to 30, so 23 to 29 name no member.
         /// </summary>
         eLockExp = 30,
-        // Other spellings of these members in the web site (EsWeb).
-        QUERY = eRuleQry,
-        GENDATAQUERY = eRuleQry,
-        CASESEL = eRuleQry,
-        CALCU = eRuleQry,
-        Report = eRuleQry,
-        RuleFillMenu = eRuleQry,
-        ValidField = eRuleQry,
-        VBA = eRuleQry,
-        XyPrint = eRuleQry,
-        RuleFormPrint = eRuleQry,
-        UPDATE = eRuleUpd,
-        RuleUpd = eRuleUpd,
-        GENDATAMIX = eRuleUpd,
-        DB = eRuleUpd,
-        NEWCASE = eRuleNewCase,
-        RuleNewCase = eRuleNewCase,
-        CASEOPEN = eRuleNewCase,
-        DETAILINS = eRuleInsDetail,
-        RuleInsDetail = eRuleInsDetail,
-        DETAILDEL = eRuleDelDetail,
-        RuleDelDetail = eRuleDelDetail,
-        RuleSendEmail = eRuleMail,
-        DELCASE = eRuleDelCase,
-        RuleDelCase = eRuleDelCase,
-        RuleDelAllAtts = eRuleDelCase,
-        RuleMoveAtts = eRuleDelCase,
-        QRYCAREULE = eRuleQrySimple,
-        CaxDocQuery = eRuleCaxQry,
-        RuleSendMsg = eRuleMessage,
-        CALLBIZEVENT = eRuleMessage,
-        NEWWORD = eRuleNewWord,
-        RuleInsWord = eRuleNewWord,
-        WordWrite = eRuleNewWord,
-        RuleDelWord = eRuleNewWord,
-        WordToPdf = eRuleNewWord,
-        RuleGenPdf = eRuleNewWord,
-        WEBAPI_READER = eRuleWebApiReader,
-        WebApiRead = eRuleWebApiReader,
-        WEBAPI_WRITER = eRuleWebApiWriter,
-        WebApiWrite = eRuleWebApiWriter,
-        GENDATAUSER = eRuleUser,
-        GENDATAPROC = eRuleProcedureQry,
-        CALLDBPROC = eRuleProcedureExec,
     }
 
     public enum Enum_ScenarioLayout
@@ -331,8 +214,6 @@ namespace ESBasic.RuleConfigExp
         inherit,
         leftright,
         updown,
-        // Other spellings of these members in the web site (EsWeb).
-        FollowSysSetting = inherit,
     }
 
     public enum Enum_ScenarioShowType
@@ -340,12 +221,6 @@ namespace ESBasic.RuleConfigExp
         page,
         tab,
         normal,
-        // Other spellings of these members in the web site (EsWeb).
-        TopToBottom = page,
-        CardLike = tab,
-        List = normal,
-        GridWithChart = normal,
-        _Detail = normal,
     }
 
     public enum Enum_ScenarioType
@@ -355,22 +230,6 @@ namespace ESBasic.RuleConfigExp
         WorkFlow,
         PrintStyle,
         Default,
-        // Other spellings of these members in the web site (EsWeb).
-        Read = Readonly,
-        View = Readonly,
-        qry = Readonly,
-        list = Readonly,
-        Fill = FillRc,
-        Filling = FillRc,
-        mbWfSet = WorkFlow,
-        Print = PrintStyle,
-        Printing = PrintStyle,
-        PrtFmt = PrintStyle,
-        PrtScenario = PrintStyle,
-        SimplePrint = PrintStyle,
-        _Print = PrintStyle,
-        Personal = Default,
-        Used = Default,
     }
 
     /// <summary>
@@ -401,17 +260,6 @@ namespace ESBasic.RuleConfigExp
         eAciOper,
         eAciDgn,
         eAciUnlock,
-        // Other spellings of these members in the web site (EsWeb).
-        TmpAcl_rc_create = eAciC,
-        CaseFill = eAciC,
-        U_ = eAciU,
-        TmpAcl_rc_upd_acl = eAciU,
-        Re_ = eAciR,
-        Select = eAciR,
-        TmpAcl_rc_read_acl = eAciR,
-        app_Read = eAciR,
-        linkFollow = eAciR,
-        Design = eAciDgn,
     }
 
     public enum Enum_TransType
@@ -436,13 +284,6 @@ namespace ESBasic.RuleConfigExp
         eRecTmpLink,
         eRecQryOpen,
         eRecAppDesign,
-        // Other spellings of these members in the web site (EsWeb).
-        Form = eRecTmpOpen,
-        cotRt = eRecTmpOpen,
-        recentFunction = eRecTmpOpen,
-        RFunc = eRecTmpOpen,
-        UsedQry = eRecQryOpen,
-        _Qry = eRecQryOpen,
     }
 
     public enum Enum_esExpUseFor
@@ -560,17 +401,6 @@ namespace ESBasic.RuleConfigExp
         Longitude,
         Latitude,
         FileFromUrl,
-        // Other spellings of these members in the web site (EsWeb).
-        name = FileName,
-        ext = FileExt,
-        size = FileLength,
-        lastmodtime = UpdateTime,
-        md5 = MD5,
-        base64 = Base64,
-        bdfReadRD = Base64,
-        longitude = Longitude,
-        latitude = Latitude,
-        fileUrl = FileFromUrl,
     }
 
     public enum MbMenuType
@@ -596,15 +426,5 @@ namespace ESBasic.RuleConfigExp
         Audio,
         DashBoard,
         Pics,
-        // Other spellings of these members in the web site (EsWeb).
-        文本 = Txt,
-        功能集 = Grp,
-        指标 = KPI,
-        待办列表 = Todo,
-        最近使用 = Recent,
-        视图列表 = DataList,
-        报表 = DataList,
-        普通图片 = Pics,
-        地球仪 = DashBoard,
     }
 }

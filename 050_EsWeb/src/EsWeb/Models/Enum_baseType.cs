@@ -100,8 +100,5 @@ namespace EsWeb.Models {
 
         [Description ("")]
         esTypeSign = 0x18,
-        // Other spellings of these members in the web site (EsWeb).
-        esTypeFP = esTypeFp,
-        esTypeHyperLink = esTypeLink,
     }
 }

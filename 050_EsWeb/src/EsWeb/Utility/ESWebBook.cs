@@ -546,7 +546,7 @@ namespace EsWeb.Utility
                                             List<string> mgs = new List<string>();
                                             foreach (var f in flds)
                                             {
-                                                if (f.BaseType == CESEnum_BaseType.ES_memo && f.L > 0)
+                                                if (f.BaseType == CESEnum_BaseType.esBaseTypeNText && f.L > 0)
                                                 {
                                                     for (int index = i - tempTable.RecordNum - 1 ; index < i; index++)
                                                     {
@@ -717,7 +717,7 @@ namespace EsWeb.Utility
                             int fldId = int.Parse(f.getNodeAttr("id", "").Substring(1));
                             var rtf =tblObj.Fields.ItemById(fldId);
                             object v = f.getNodeAttr("v", "");
-                            if (rtf.BaseType == CESEnum_BaseType.ES_date)
+                            if (rtf.BaseType == CESEnum_BaseType.esBaseTypeDate)
                             {
                                 double d;
                                 // A plain numeric value in a date field is read as an OLE
@@ -727,7 +727,7 @@ namespace EsWeb.Utility
                                     DateTime date = DateTime.FromOADate(d);
                                     v = date.ToString();
                                 }
-                            }else if(rtf.BaseType == CESEnum_BaseType.ES_int)
+                            }else if(rtf.BaseType == CESEnum_BaseType.esBaseTypeNum)
                             {
                                 // An empty integer value is stored as 0 rather than an empty
                                 // string.
@@ -787,11 +787,11 @@ namespace EsWeb.Utility
             {
                 string name = f.Name;
                 ESDataTypes type = ESDataTypes.ESString;
-                if (f.BaseType == CESEnum_BaseType.ES_date)
+                if (f.BaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     type = ESDataTypes.ESDate;
                 }
-                if (f.BaseType == CESEnum_BaseType.ES_int)
+                if (f.BaseType == CESEnum_BaseType.esBaseTypeNum)
                 {
                     type = ESDataTypes.ESNumber;
                 }

@@ -1679,7 +1679,7 @@ namespace EsWeb.Utility.ESWebCore
                 case XlChartType.xlDoughnut:
                     chartType = SeriesChartType.Doughnut;
                     break;
-                case XlChartType.xl3DPie:
+                case XlChartType.xl3Dpie:
                     chartType = SeriesChartType.Pie;
                     bIs3D = true;
                     break;

@@ -258,9 +258,9 @@ namespace EsWeb.Utility.ESWebCore
         /// <summary>
         /// Export defaults to Excel, and the work-section prompt defaults to Praise.
         /// </summary>
-        public CESEnum_ExportFileType ExportFileType = CESEnum_ExportFileType.Excel;
+        public CESEnum_ExportFileType ExportFileType = CESEnum_ExportFileType.WordOrExcelOnly;
 
-        public CESEnum_WorkSectionPromptUseType WorkSectionPromptUseType = CESEnum_WorkSectionPromptUseType.Praise;
+        public CESEnum_WorkSectionPromptUseType WorkSectionPromptUseType = CESEnum_WorkSectionPromptUseType.custom;
         public string WorkSectionPromptStyle = "";
 
         public bool EnableShareDoc; //是否启用文件共享

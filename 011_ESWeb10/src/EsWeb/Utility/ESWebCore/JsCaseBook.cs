@@ -78,11 +78,11 @@ namespace EsWeb.Utility.ESWebCore
          for (i = 0; i < tabsCnt; i++)
          {
             XlTable t = m_oXlTabs.Item(i);
-            if (t.Style == CESEnum_TabStyle.Ts_1_R)
+            if (t.Style == CESEnum_TabStyle.simple)
             {
                ShowData_1_(t, true);
             }
-            else if (t.Style == CESEnum_TabStyle.Ts_N_RC)
+            else if (t.Style == CESEnum_TabStyle.byRow)
             { }
             else
             {
@@ -174,7 +174,7 @@ namespace EsWeb.Utility.ESWebCore
          for (i = 0; i < tabsCnt; i++)
          {
             t = m_oXlTabs.Item(i);
-            if (t.Style == CESEnum_TabStyle.Ts_R_Area || t.Style == CESEnum_TabStyle.Ts_C_Area)
+            if (t.Style == CESEnum_TabStyle.byRow || t.Style == CESEnum_TabStyle.byCol)
             {
                //1.查出实际数据数据
                sql = "select count(*) as num from " + t.LocalName + " where kk=? ";
@@ -189,7 +189,7 @@ namespace EsWeb.Utility.ESWebCore
                if (insNum > 0)
                {
                   int base_ = 0;
-                  if (t.Style == CESEnum_TabStyle.Ts_R_Area)
+                  if (t.Style == CESEnum_TabStyle.byRow)
                   {
                      base_ = t.Rng.r2;
                   }
@@ -211,19 +211,19 @@ namespace EsWeb.Utility.ESWebCore
          int rc2 = 0; //最后行
          RcInfo(rcFlag, t.SheetId, @base, ref rc1, ref rc2);
 
-         if ((rcFlag == CESEnum_TabStyle.Ts_R_Area && @base == t.Rng.r1) || //客户端计算肯定是到这一步
-             (rcFlag == CESEnum_TabStyle.Ts_C_Area && @base == t.Rng.c1))
+         if ((rcFlag == CESEnum_TabStyle.byRow && @base == t.Rng.r1) || //客户端计算肯定是到这一步
+             (rcFlag == CESEnum_TabStyle.byCol && @base == t.Rng.c1))
          {
             @base = @base + 1;
          }
          bool baseStick = false;
          if (!callOnOpenCase)
          {
-            if (rcFlag == CESEnum_TabStyle.Ts_R_Area)
+            if (rcFlag == CESEnum_TabStyle.byRow)
             {
                baseStick = (@base == t.Rng.r2);
             }
-            else if (rcFlag == CESEnum_TabStyle.Ts_C_Area)
+            else if (rcFlag == CESEnum_TabStyle.byCol)
             {
                baseStick = (@base == t.Rng.c2);
             }
@@ -262,7 +262,7 @@ namespace EsWeb.Utility.ESWebCore
          {
             bRc2 = true;
          }
-         if (flag == CESEnum_TabStyle.Ts_R_Area)
+         if (flag == CESEnum_TabStyle.byRow)
          {
             baseIsLast = (t.Rng.r2 == startRc);
          }
@@ -273,7 +273,7 @@ namespace EsWeb.Utility.ESWebCore
          for (i = 0; i < fldCount; i++)
          {
             XlField f = t.Fld(i);
-            if (flag == CESEnum_TabStyle.Ts_R_Area)
+            if (flag == CESEnum_TabStyle.byRow)
             {
                if (f.Rng.r1 > startRc)
                {
@@ -285,7 +285,7 @@ namespace EsWeb.Utility.ESWebCore
                }
                if (bRc2)
                {
-                  if (f.BaseType == CESEnum_BaseType.Bt_Link || f.BaseType == CESEnum_BaseType.Bt_Pic)
+                  if (f.BaseType == CESEnum_BaseType.esBaseTypeLink || f.BaseType == CESEnum_BaseType.esBaseTypePic)
                   {
                      sql = "r = r + " + shift;
                      sql3 = "rtfId = " + f.fldId;
@@ -293,7 +293,7 @@ namespace EsWeb.Utility.ESWebCore
                   }
                }
             }
-            else if (flag == CESEnum_TabStyle.Ts_C_Area)
+            else if (flag == CESEnum_TabStyle.byCol)
             {
                if (f.Rng.c1 > startRc)
                {
@@ -303,7 +303,7 @@ namespace EsWeb.Utility.ESWebCore
                {
                   f.Rng.c2 = f.Rng.c2 + shift;
                }
-               if (f.BaseType == CESEnum_BaseType.Bt_Link || f.BaseType == CESEnum_BaseType.Bt_Pic)
+               if (f.BaseType == CESEnum_BaseType.esBaseTypeLink || f.BaseType == CESEnum_BaseType.esBaseTypePic)
                {
                   sql = "c = c + " + shift;
                   sql3 = "rtfId = " + f.fldId;
@@ -313,14 +313,14 @@ namespace EsWeb.Utility.ESWebCore
 
             if (bRc2)
             {
-               if (f.BaseType == CESEnum_BaseType.Bt_Link || f.BaseType == CESEnum_BaseType.Bt_Pic)
+               if (f.BaseType == CESEnum_BaseType.esBaseTypeLink || f.BaseType == CESEnum_BaseType.esBaseTypePic)
                {
                   sql2 = "";
-                  if (f.BaseType == CESEnum_BaseType.Bt_Pic)
+                  if (f.BaseType == CESEnum_BaseType.esBaseTypePic)
                   {
                      sql2 = "update case_pic";
                   }
-                  else if (f.BaseType == CESEnum_BaseType.Bt_Link)
+                  else if (f.BaseType == CESEnum_BaseType.esBaseTypeLink)
                   {
                      sql2 = "update case_link";
                   }
@@ -333,22 +333,22 @@ namespace EsWeb.Utility.ESWebCore
             }
          }
 
-         if (flag == CESEnum_TabStyle.Ts_R_Area && (t.Style == CESEnum_TabStyle.Ts_R_Area || t.Style == CESEnum_TabStyle.Ts_N_RC))
+         if (flag == CESEnum_TabStyle.byRow && (t.Style == CESEnum_TabStyle.byRow || t.Style == CESEnum_TabStyle.byRow))
          {
             t.Rng.r1 = t.Fld(0).Rng.r1;
             t.Rng.r2 = t.Fld(0).Rng.r2;
          }
-         else if (flag == CESEnum_TabStyle.Ts_C_Area && (t.Style == CESEnum_TabStyle.Ts_C_Area || t.Style == CESEnum_TabStyle.Ts_N_RC))
+         else if (flag == CESEnum_TabStyle.byCol && (t.Style == CESEnum_TabStyle.byCol || t.Style == CESEnum_TabStyle.byRow))
          {
             t.Rng.c1 = t.Fld(0).Rng.c1;
             t.Rng.c2 = t.Fld(0).Rng.c2;
          }
 
-         if (t.Style == CESEnum_TabStyle.Ts_R_Area)
+         if (t.Style == CESEnum_TabStyle.byRow)
          {
             t.RecNum = t.Rng.r2 - t.Rng.r1 + 1;
          }
-         else if (t.Style == CESEnum_TabStyle.Ts_C_Area)
+         else if (t.Style == CESEnum_TabStyle.byCol)
          {
             t.RecNum = t.Rng.c2 - t.Rng.c1 + 1;
          }
@@ -369,9 +369,9 @@ namespace EsWeb.Utility.ESWebCore
             XlTable t = m_oXlTabs.Item(i);
             if (t.SheetId == sheetId)
             {
-               if (t.Style == rcFlag || t.Style == CESEnum_TabStyle.Ts_N_RC)
+               if (t.Style == rcFlag || t.Style == CESEnum_TabStyle.byRow)
                {
-                  if (rcFlag == CESEnum_TabStyle.Ts_R_Area) //代码错（多选性质不一样）
+                  if (rcFlag == CESEnum_TabStyle.byRow) //代码错（多选性质不一样）
                   {
                      if (t.Rng.r1 <= @base && t.Rng.r2 >= @base)
                      {
@@ -390,17 +390,17 @@ namespace EsWeb.Utility.ESWebCore
 
             if (inIns)
             {
-               if (t.Style == CESEnum_TabStyle.Ts_R_Area)
+               if (t.Style == CESEnum_TabStyle.byRow)
                {
                   xlt1 = t.Rng.r1;
                   xlt2 = t.Rng.r2;
                }
-               else if (t.Style == CESEnum_TabStyle.Ts_C_Area)
+               else if (t.Style == CESEnum_TabStyle.byCol)
                {
                   xlt1 = t.Rng.c1;
                   xlt2 = t.Rng.c2;
                }
-               else if (rcFlag == CESEnum_TabStyle.Ts_R_Area)
+               else if (rcFlag == CESEnum_TabStyle.byRow)
                {
                   xlt1 = t.Rng.r1;
                   xlt2 = t.Rng.r2;
@@ -449,7 +449,7 @@ namespace EsWeb.Utility.ESWebCore
                   }
                }
             }
-            if (t.Style == CESEnum_TabStyle.Ts_1_R)
+            if (t.Style == CESEnum_TabStyle.simple)
             {
                ShowData_1_(t, callByOpenCase, val);
             }
@@ -457,7 +457,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                if (!withmark)
                {
-                  if (t.Style == CESEnum_TabStyle.Ts_C_Area || t.Style == CESEnum_TabStyle.Ts_R_Area)
+                  if (t.Style == CESEnum_TabStyle.byCol || t.Style == CESEnum_TabStyle.byRow)
                   {
                      ShowData_n_(t, callByOpenCase, val);
                   }
@@ -506,7 +506,7 @@ namespace EsWeb.Utility.ESWebCore
                      v = !isNull ? rs.get_fields(i).ToString() : "";
                      if (!isNull || !callOnOpenCase) // 由空改变成空，则不做显示
                      {
-                        if ((!callOnOpenCase && f.linkType != Enum_LinkType.Elt_None) || !isSetLock)
+                        if ((!callOnOpenCase && f.linkType != Enum_LinkType.enolink) || !isSetLock)
                         {
                            //如果是检出/检入，则直接锁定，但对于联动属性，如果没有设置锁定，则不锁定
                            isSetLock = f.LocType != Enum_LocType.CT_Unlock; // disableLock
@@ -574,7 +574,7 @@ namespace EsWeb.Utility.ESWebCore
          var fs = string.IsNullOrEmpty(flds) ? t.FldsList : flds;
 
          string ordr;
-         if (t.Style != CESEnum_TabStyle.Ts_N_RC)
+         if (t.Style != CESEnum_TabStyle.byRow)
          {
             if (getRn)
             {
@@ -597,7 +597,7 @@ namespace EsWeb.Utility.ESWebCore
          }
 
          rs = m_oDbaLocal.SelectTable(t.LocalName, fs, prms, ordr);
-         if (getRn && t.Style == CESEnum_TabStyle.Ts_N_RC && !rs.eof)
+         if (getRn && t.Style == CESEnum_TabStyle.byRow && !rs.eof)
          {
             string sql = "select min(cn) as c1,max(cn) as c2 from " + t.LocalName + " where kk=? ";
             if (withmark)
@@ -637,7 +637,7 @@ namespace EsWeb.Utility.ESWebCore
             for (i = 0; i < tabCount; i++)
             {
                t = m_oTabs.Item(i);
-               if (t.Style == CESEnum_TabStyle.Ts_1_R)
+               if (t.Style == CESEnum_TabStyle.simple)
                {
                   if (!xl_2_localDb_1(t))
                   {
@@ -675,7 +675,7 @@ namespace EsWeb.Utility.ESWebCore
 
       private void case_clearObject()
       {
-         var sql = "select rtfid from es_v_rtfs where rtid=? and (basetype=" + (int)CESEnum_BaseType.Bt_Pic + " or baseType=" + (int)CESEnum_BaseType.Bt_Link + " )";
+         var sql = "select rtfid from es_v_rtfs where rtid=? and (basetype=" + (int)CESEnum_BaseType.esBaseTypePic + " or baseType=" + (int)CESEnum_BaseType.esBaseTypeLink + " )";
          cESParams p = new cESParams();
          p.SetText(0, "rtid", Convert.ToString(thisBook.RtId));
          using (IESRecordset rs = m_oDba.ExecQuery(sql, p))
@@ -685,7 +685,7 @@ namespace EsWeb.Utility.ESWebCore
                var rtfId = Convert.ToInt32(rs.get_fields(0));
                var fld = m_oTabs.GetFld(rtfId);
                var tab = fld.Parent;
-               var tableName = fld.BaseType == CESEnum_BaseType.Bt_Pic ? "case_pic" : "case_link";
+               var tableName = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
                sql = "delete from " + tableName + " where kk=? and rtfId='"
                      + fld.fldId + "' "
                      + "and name not in (select " + fld.LocalName + " from " + tab.LocalName + " where kk=?) ";
@@ -792,7 +792,7 @@ namespace EsWeb.Utility.ESWebCore
 
             CLDBCommon.cESParams oCols = null;
             int recNum = 0;
-            if (t.Style != CESEnum_TabStyle.Ts_N_RC)
+            if (t.Style != CESEnum_TabStyle.byRow)
             {
                xl_2_localDb_n(t, fldIds, ref oCols, ref recNum, hasMatchRng, rngLimit, ruleExecCon);
             }
@@ -874,7 +874,7 @@ namespace EsWeb.Utility.ESWebCore
                v = "";
             if (v.ToString()  == '\uA1A1'.ToString())
                v = "";
-            if (bt == CESEnum_BaseType.Bt_Number && v != null && v.ToString().EndsWith("%"))
+            if (bt == CESEnum_BaseType.esBaseTypeNum && v != null && v.ToString().EndsWith("%"))
             {
                v = v.ToString().Replace("%", "");//不包含“%”
                if (Util.IsNumeric(v.ToString()))
@@ -890,7 +890,7 @@ namespace EsWeb.Utility.ESWebCore
 
          if (bIsNull == true && v != null)
          {
-            if (bt == CESEnum_BaseType.Bt_Number)
+            if (bt == CESEnum_BaseType.esBaseTypeNum)
             {
                if (Util.IsNumeric(v.ToString()))
                {
@@ -906,7 +906,7 @@ namespace EsWeb.Utility.ESWebCore
                   }
                }
             }
-            else if (bt == CESEnum_BaseType.Bt_Date)
+            else if (bt == CESEnum_BaseType.esBaseTypeDate)
             {
                bool canConvert;
                if (v.ToString().Trim() == "" || v.ToString().Trim() == "0")
@@ -926,7 +926,7 @@ namespace EsWeb.Utility.ESWebCore
                      canConvert = true;
                   }
 
-                  if (canConvert && (timeFmt == CESEnum_TimeFmt.Tf_Time || (timeFmt == CESEnum_TimeFmt.DateTime && System.Text.RegularExpressions.Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
+                  if (canConvert && (timeFmt == CESEnum_TimeFmt.pureTime || (timeFmt == CESEnum_TimeFmt.DateTime && System.Text.RegularExpressions.Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
                   {
                      v = "1899-12-30 " + String.Format("{0:HH:mm:ss}", temp);
                   }
@@ -1004,11 +1004,11 @@ namespace EsWeb.Utility.ESWebCore
          }
 
          var strTime = string.Concat(plus_hour, ":", plus_min, ":", plus_day);
-         if (timeFmt == CESEnum_TimeFmt.Tf_Date)
+         if (timeFmt == CESEnum_TimeFmt.pureDate)
          {
             strTime = "0:0:0";
          }
-         if (timeFmt == CESEnum_TimeFmt.Tf_Time)
+         if (timeFmt == CESEnum_TimeFmt.pureTime)
          {
             y = "1899-12-30";
          }
@@ -1079,14 +1079,14 @@ namespace EsWeb.Utility.ESWebCore
          fld = t.Fld(0);
          if (hasMatchRng)
          {
-            minRc = t.Style == CESEnum_TabStyle.Ts_C_Area ? rng.c1 - fld.Rng.c1 : rng.r1 - fld.Rng.r1;
+            minRc = t.Style == CESEnum_TabStyle.byCol ? rng.c1 - fld.Rng.c1 : rng.r1 - fld.Rng.r1;
          }
          else
          {
             minRc = 0;
          }
 
-         maxRc = t.Style == CESEnum_TabStyle.Ts_C_Area ? rng.c2 - rng.c1 + 1 : rng.r2 - rng.r1 + 1;
+         maxRc = t.Style == CESEnum_TabStyle.byCol ? rng.c2 - rng.c1 + 1 : rng.r2 - rng.r1 + 1;
 
          object[] val = new object[fldCount];
 
@@ -1131,11 +1131,11 @@ namespace EsWeb.Utility.ESWebCore
 
       private ESDataTypes dbType_(CESEnum_BaseType bt)
       {
-         if (bt == CESEnum_BaseType.Bt_Number)
+         if (bt == CESEnum_BaseType.esBaseTypeNum)
          {
             return ESDataTypes.ESDT_Double;
          }
-         else if (bt == CESEnum_BaseType.Bt_Date)
+         else if (bt == CESEnum_BaseType.esBaseTypeDate)
          {
             return ESDataTypes.ESDT_DateTime;
          }
@@ -1153,17 +1153,17 @@ namespace EsWeb.Utility.ESWebCore
          var ts = t.Style;
          if (hasMatchRng)
          {
-            if (ts == CESEnum_TabStyle.Ts_R_Area)
+            if (ts == CESEnum_TabStyle.byRow)
             {
                rng.r1 = Math.Max(rng.r1, rngLimit.r1);
                rng.r2 = Math.Min(rng.r2, rngLimit.r2);
             }
-            else if (ts == CESEnum_TabStyle.Ts_C_Area)
+            else if (ts == CESEnum_TabStyle.byCol)
             {
                rng.c1 = Math.Max(rng.c1, rngLimit.c1);
                rng.c2 = Math.Min(rng.c2, rngLimit.c2);
             }
-            else if (ts == CESEnum_TabStyle.Ts_N_RC)
+            else if (ts == CESEnum_TabStyle.byRow)
             {
                rng.r1 = Math.Max(rng.r1, rngLimit.r1);
                rng.r2 = Math.Min(rng.r2, rngLimit.r2);
@@ -1202,7 +1202,7 @@ namespace EsWeb.Utility.ESWebCore
                   if (clearVal && !string.IsNullOrEmpty(v))
                   {
                      cleared = true;
-                     if (bt == CESEnum_BaseType.Bt_Pic || bt == CESEnum_BaseType.Bt_Link)
+                     if (bt == CESEnum_BaseType.esBaseTypePic || bt == CESEnum_BaseType.esBaseTypeLink)
                      {
                         toDel.Add(new Tuple<string, int, int>(v, row, col));
                      }
@@ -1217,11 +1217,11 @@ namespace EsWeb.Utility.ESWebCore
                }
             }
          }
-         if (bt == CESEnum_BaseType.Bt_Pic || bt == CESEnum_BaseType.Bt_Link)
+         if (bt == CESEnum_BaseType.esBaseTypePic || bt == CESEnum_BaseType.esBaseTypeLink)
          {
             if (toDel.Count > 0)
             {
-               var tableName = bt == CESEnum_BaseType.Bt_Pic ? "case_pic" : "case_link";
+               var tableName = bt == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
                cESParams p = new cESParams();
                foreach(var it in toDel)
                {
@@ -1259,10 +1259,10 @@ namespace EsWeb.Utility.ESWebCore
 
       public void SavePicLink2LocalDb()
       {
-         var picAndFileFlds = m_oXlTabs.Tables.SelectMany(o => o.Flds).Where(o => o.BaseType == CESEnum_BaseType.Bt_Link || o.BaseType == CESEnum_BaseType.Bt_Pic);
+         var picAndFileFlds = m_oXlTabs.Tables.SelectMany(o => o.Flds).Where(o => o.BaseType == CESEnum_BaseType.esBaseTypeLink || o.BaseType == CESEnum_BaseType.esBaseTypePic);
          foreach (var f in picAndFileFlds)
          {
-            var tableName = f.BaseType == CESEnum_BaseType.Bt_Pic ? "case_pic" : "case_link";
+            var tableName = f.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
             cESParams prms = new cESParams();
             prms.SetText(0, "kk", thisBook.kk);
             prms.SetInt(1, "rtfId", f.fldId);

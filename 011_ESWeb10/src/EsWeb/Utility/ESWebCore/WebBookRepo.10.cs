@@ -501,7 +501,7 @@ namespace EsWeb.Utility.ESWebCore
                     var tmpTab = tmpFld.Parent;
                     // Tables of the eStand_Save style are left out of the list that is copied to
                     // the local database.
-                    if (tmpTab.Style != CESEnum_TabStyle.eStand_Save)
+                    if (tmpTab.Style != CESEnum_TabStyle.simple)
                     {
                         Pubfunc.f_appItemToList(tmpTab.LocalName, ref tabNames, ",", false);
                     }
@@ -591,8 +591,8 @@ namespace EsWeb.Utility.ESWebCore
             #endregion
 
             //应用条件格式
-            if (this.AppApplyConditionFormat || (m_conn.loginInfo.loginType != CESEnum_LoginType.eQSBMobile
-                && m_conn.loginInfo.loginType != CESEnum_LoginType.eQSBOffice && m_conn.loginInfo.loginType != CESEnum_LoginType.eQSBOfflineCase))
+            if (this.AppApplyConditionFormat || (m_conn.loginInfo.loginType != CESEnum_LoginType.logIESWeb
+                && m_conn.loginInfo.loginType != CESEnum_LoginType.logPC && m_conn.loginInfo.loginType != CESEnum_LoginType.logPC))
             {
                 Dictionary<string, ESWebFmtCond> fhFmtCondCache = new Dictionary<string, ESWebFmtCond>();
                 var fmtConds = m_oWebContentHelper.GetAllFcs(thisBook.kk);
@@ -685,7 +685,7 @@ namespace EsWeb.Utility.ESWebCore
                         // 旧档
                         // 进行和数据库数据值的对比，数据库没有存储该字段则不进行自动保存
                         // 数据库里面存在该字段，进行值的比较，有改动则需要保存
-                        if (autoSaveFillFld.BaseType == CESEnum_BaseType.eDate && autoSaveFillFldValObj != null && !string.IsNullOrEmpty(autoSaveFillFldValObj.ToString()))
+                        if (autoSaveFillFld.BaseType == CESEnum_BaseType.esBaseTypeDate && autoSaveFillFldValObj != null && !string.IsNullOrEmpty(autoSaveFillFldValObj.ToString()))
                         {
                             // Dates are parsed before comparing so they can match the DateTime
                             // read from the database. The values are compared with Equals, so the

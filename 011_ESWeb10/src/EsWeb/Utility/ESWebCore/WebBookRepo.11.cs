@@ -34,11 +34,11 @@ namespace EsWeb.Utility.ESWebCore
             }
             if (bNull)
             {
-                if (fld.BaseType == CESEnum_BaseType.Link || fld.BaseType == CESEnum_BaseType.Pic)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypeLink || fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                 {
-                    string friTab = (fld.BaseType == CESEnum_BaseType.Link ? "case_link" : "case_pic");
+                    string friTab = (fld.BaseType == CESEnum_BaseType.esBaseTypeLink ? "case_link" : "case_pic");
                     cmdStr = "select count(*) from " + friTab + " where kk='" + thisBook.kk + "' and rtfId=" + fld.fldId;
-                    if (fld.BaseType == CESEnum_BaseType.Pic)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                     {
                         cmdStr += " and (path<>'' or fromNo<>'') ";
                     }
@@ -118,7 +118,7 @@ namespace EsWeb.Utility.ESWebCore
                 if (fld != null)
                 {
                     XlTable tt = fld.Parent;
-                    if (tt.Style != CESEnum_TabStyle.Single)
+                    if (tt.Style != CESEnum_TabStyle.simple)
                     {
                         Pubfunc.f_appItemToList(tt.LocalName, ref useds, ",", false);
                     }
@@ -393,7 +393,7 @@ namespace EsWeb.Utility.ESWebCore
                 ESRtTables tabs = tabRepo.GetAll_Local(thisBook.RtId, localDba, default(CESEnum_TabStyle), false, false, false);
                 for (int i = 0; i < tabs.Count; i++)
                 {
-                    if (tabs.Item(i).Style == CESEnum_TabStyle.crossTable)
+                    if (tabs.Item(i).Style == CESEnum_TabStyle.cross)
                     {
                         tabNames = tabNames + ",T" + tabs.Item(i).Id + "_0";
                         tabNames = tabNames + ",T" + tabs.Item(i).Id + "_1";
@@ -466,17 +466,17 @@ namespace EsWeb.Utility.ESWebCore
                 }
                 string inVal = "";
                 int sh_ = fldTo.sheetId - 1;
-                int to_r = fldTo.Parent.Style == CESEnum_TabStyle.verTable ? r : fldTo.Rng.r1;
-                int to_c = fldTo.Parent.Style == CESEnum_TabStyle.horTable ? c : fldTo.Rng.c1;
+                int to_r = fldTo.Parent.Style == CESEnum_TabStyle.byCol ? r : fldTo.Rng.r1;
+                int to_c = fldTo.Parent.Style == CESEnum_TabStyle.byRow ? c : fldTo.Rng.c1;
                 bool isChged = false;
                 EsWeb.Models.cell toCell = Util.GetCell(m_oXlBookData.cells, sh_ + 1, to_r, to_c);
                 if (!isClear)
                 {
-                    if (fb.Type == FldPropType.ext)
+                    if (fb.Type == FldPropType.FileExt)
                     {
                         inVal = Path.GetExtension(localInFilePath);
                     }
-                    else if (fb.Type == FldPropType.name)
+                    else if (fb.Type == FldPropType.FileName)
                     {
                         inVal = Path.GetFileName(localInFilePath);
                         if (!Regex.IsMatch(Path.GetFileNameWithoutExtension(inVal), @"^(L)?\d+_$"))
@@ -485,33 +485,33 @@ namespace EsWeb.Utility.ESWebCore
                         }
                         inVal = (!string.IsNullOrEmpty(txt) && txt != inVal) ? Path.GetFileNameWithoutExtension(txt) : Path.GetFileNameWithoutExtension(inVal);
                     }
-                    else if (fb.Type == FldPropType.size)
+                    else if (fb.Type == FldPropType.FileLength)
                     {
                         long length = new System.IO.FileInfo(localInFilePath).Length;
                         inVal = length.ToString();
                     }
-                    else if (fb.Type == FldPropType.lastmodtime)
+                    else if (fb.Type == FldPropType.UpdateTime)
                     {
                         DateTime lastWriteTime = new System.IO.FileInfo(localInFilePath).LastWriteTime;
                         inVal = lastWriteTime.ToString();
                     }
-                    else if (fb.Type == FldPropType.md5)
+                    else if (fb.Type == FldPropType.MD5)
                     {
                         inVal = Util.ComputeMd5(localInFilePath, fld.SpecialBaseType == 71);
                     }
-                    else if (fb.Type == FldPropType.base64)
+                    else if (fb.Type == FldPropType.Base64)
                     {
                         inVal = Pubfunc.File2Base64(localInFilePath);
                     }
-                    else if (fb.Type == FldPropType.latitude)
+                    else if (fb.Type == FldPropType.Latitude)
                     {
                         inVal = latitude.ToString();
                     }
-                    else if (fb.Type == FldPropType.longitude)
+                    else if (fb.Type == FldPropType.Longitude)
                     {
                         inVal = longitude.ToString();
                     }
-                    else if (fb.Type == FldPropType.fileUrl)
+                    else if (fb.Type == FldPropType.FileFromUrl)
                     {
                         if (!string.IsNullOrEmpty(toCell.v))
                         {
@@ -552,14 +552,14 @@ namespace EsWeb.Utility.ESWebCore
             }
             if (fldIds.Count > 0)
             {
-                XlRng rFld = (fld.Parent.Style != CESEnum_TabStyle.Single) ? new XlRng() : null;
+                XlRng rFld = (fld.Parent.Style != CESEnum_TabStyle.simple) ? new XlRng() : null;
                 if (rFld != null)
                 {
-                    if (fld.Parent.Style == CESEnum_TabStyle.verTable)
+                    if (fld.Parent.Style == CESEnum_TabStyle.byCol)
                     {
                         rFld.SetRng(fld.Rng.r1, fld.Parent.Rng.c1, fld.Rng.r2, fld.Parent.Rng.c2, fld.Parent.SheetId);
                     }
-                    if (fld.Parent.Style == CESEnum_TabStyle.horTable)
+                    if (fld.Parent.Style == CESEnum_TabStyle.byRow)
                     {
                         rFld.SetRng(fld.Parent.Rng.r1, fld.Rng.c1, fld.Parent.Rng.r2, fld.Rng.c2, fld.Parent.SheetId);
                     }
@@ -576,7 +576,7 @@ namespace EsWeb.Utility.ESWebCore
                         return idss[1];
                     }).Distinct());
 
-                    MakeAutoIdOnFldChged(fldStr, ruleFldsStr, !fld.Parent.Style.Equals(CESEnum_TabStyle.Single), rFld);
+                    MakeAutoIdOnFldChged(fldStr, ruleFldsStr, !fld.Parent.Style.Equals(CESEnum_TabStyle.simple), rFld);
                 }
                 if (trigger.Brcodes.Count > 0)
                 {
@@ -588,7 +588,7 @@ namespace EsWeb.Utility.ESWebCore
                     }).Distinct());
 
 
-                    EncodeOnFldChged(fldStr, ruleFldsStr, rFld, !fld.Parent.Style.Equals(CESEnum_TabStyle.Single));
+                    EncodeOnFldChged(fldStr, ruleFldsStr, rFld, !fld.Parent.Style.Equals(CESEnum_TabStyle.simple));
                 }
                 if (rulesOniObmenix != null)
                 {
@@ -659,7 +659,7 @@ namespace EsWeb.Utility.ESWebCore
         {
             string optCondStr = fld.OpCondSpecLinkRt;
             XlRng rngCal = null;
-            if (tab.Style != CESEnum_TabStyle.Single)
+            if (tab.Style != CESEnum_TabStyle.simple)
             {
                 rngCal = new XlRng();
                 rngCal.SetRng(r, c, r, c, tab.SheetId);
@@ -670,13 +670,13 @@ namespace EsWeb.Utility.ESWebCore
             if (this.thisBook.isWps)
             {
                 var oRule = new WpsRules(this, m_conn);
-                oRule.Rule_GetRepVar(optCondStr, fld.DtId, tab.Style != CESEnum_TabStyle.Single, rngCal, true);
+                oRule.Rule_GetRepVar(optCondStr, fld.DtId, tab.Style != CESEnum_TabStyle.simple, rngCal, true);
             }
             else
             {
                 var oRule = new Rules(this, m_conn);
                 var optCondStrRep = agent.getRepVar(optCondStr) as string;
-                oRule.Rule_GetRepVar(optCondStrRep, fld.RttId, tab.Style != CESEnum_TabStyle.Single, rngCal, true);
+                oRule.Rule_GetRepVar(optCondStrRep, fld.RttId, tab.Style != CESEnum_TabStyle.simple, rngCal, true);
 
             }
 

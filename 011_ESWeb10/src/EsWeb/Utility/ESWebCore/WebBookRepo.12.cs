@@ -135,10 +135,10 @@ namespace EsWeb.Utility.ESWebCore {
                             // Without explicit flags, the edit mode decides them. Modes below
                             // ltf_BothEdit stay editable and do not fill. ltf_Fill stays editable
                             // and fills. Every other mode is locked and fills.
-                            if (rtLink.LinkEditMode < CESEnum_linkOpenType.ltf_BothEdit) {
+                            if (rtLink.LinkEditMode < CESEnum_linkOpenType.edit) {
                                 param.cond = 1;//可改
                                 param.fill = 0;//不填充
-                            } else if (rtLink.LinkEditMode == CESEnum_linkOpenType.ltf_Fill) {
+                            } else if (rtLink.LinkEditMode == CESEnum_linkOpenType.edit) {
                                 param.cond = 1;//可改
                                 param.fill = 1;//填充
                             } else {
@@ -179,14 +179,14 @@ namespace EsWeb.Utility.ESWebCore {
             // both. Horizontal tables take the row from the caller and fix the column. Vertical
             // tables take the column from the caller and fix the row. For data tables, hm decides
             // which coordinate is fixed.
-            if (style == CESEnum_TabStyle.tsOneRow) {
+            if (style == CESEnum_TabStyle.simple) {
                 _r = Util.GetAttributeInt(fe, "r1", 0);
                 _c = Util.GetAttributeInt(fe, "c1", 0);
-            } else if (style == CESEnum_TabStyle.tsTableH) {
+            } else if (style == CESEnum_TabStyle.byRow) {
                 _c = Util.GetAttributeInt(fe, "c1", 0);
-            } else if (style == CESEnum_TabStyle.tsTableV) {
+            } else if (style == CESEnum_TabStyle.byCol) {
                 _r = Util.GetAttributeInt(fe, "r1", 0);
-            } else if (style == CESEnum_TabStyle.tsDataTable) {
+            } else if (style == CESEnum_TabStyle.byRow) {
                 hm = Util.GetAttribute(fe, "hm");
                 if (hm == "1") {
                     _c = Util.GetAttributeInt(fe, "c1", 0);
@@ -267,19 +267,19 @@ namespace EsWeb.Utility.ESWebCore {
                 } else {
                     tabs.Add(tableName, oBindFld.LocalName);
 
-                    if (oParent.Style != CESEnum_TabStyle.tsOneRow) {
+                    if (oParent.Style != CESEnum_TabStyle.simple) {
                         m_conn.localDba.DeleteTable(tableName, pk, null, null, null);
 
                         CLDBCommon.cESParams par = new CLDBCommon.cESParams();
                         par.SetText(0, "kk", this.thisBook.kk, false, false, null);
                         par.SetInt(1, "mark", 1, false, null);
-                        if (oParent.Style == CESEnum_TabStyle.tsTableH) {
+                        if (oParent.Style == CESEnum_TabStyle.byRow) {
                             // Row numbers are relative to the table range, for example r = 5 with
                             // r1 = 3 gives rn = 3. Vertical tables store the column offset under
                             // "rn".
                             par.SetInt(2, "rn", r - oParent.Rng.r1 + 1, false, null);
                             m_conn.localDba.InsertTable(tableName, par, null, null, null);
-                        } else if (oParent.Style == CESEnum_TabStyle.tsTableV) {
+                        } else if (oParent.Style == CESEnum_TabStyle.byCol) {
                             par.SetInt(2, "rn", c - oParent.Rng.c1 + 1, false, null);
                             m_conn.localDba.InsertTable(tableName, par, null, null, null);
                         } else {
@@ -372,18 +372,18 @@ namespace EsWeb.Utility.ESWebCore {
                 var oBindTable = oBindFld.Parent;
 
                 //##1 拆分barcodetext
-                if ((oCodeSplit[i] == "") && oBindFld.BaseType == CESEnum_BaseType.t_date) continue;
+                if ((oCodeSplit[i] == "") && oBindFld.BaseType == CESEnum_BaseType.esBaseTypeDate) continue;
                 object val = oCodeSplit[i];
                 var bIsNull = false; this.moBaseBook.xl_getV(ref val, oBindFld.BaseType, ref bIsNull);
 
 
                 // Bind 10 holding a blob takes the photo. The file is stored from the given path,
                 // and the field keeps only the file name.
-                if (i == 10 && oBindFld.BaseType == CESEnum_BaseType.t_blob) {
+                if (i == 10 && oBindFld.BaseType == CESEnum_BaseType.esBaseTypePic) {
                     int oR = oBindFld.Rng.r1;
                     int oC = oBindFld.Rng.c1;
-                    if (oBindTable.Style == CESEnum_TabStyle.tsTableH) oR = r;
-                    else if (oBindTable.Style == CESEnum_TabStyle.tsTableV) oC = c;
+                    if (oBindTable.Style == CESEnum_TabStyle.byRow) oR = r;
+                    else if (oBindTable.Style == CESEnum_TabStyle.byCol) oC = c;
 
                     // UpdateFile takes 0-based sheet, row and column. Those are derived from the
                     // 1-based values here.
@@ -399,17 +399,17 @@ namespace EsWeb.Utility.ESWebCore {
                 } else {
                     tabs.Add(tableName, oBindFld.LocalName);
 
-                    if (oBindTable.Style != CESEnum_TabStyle.tsOneRow) {
+                    if (oBindTable.Style != CESEnum_TabStyle.simple) {
                         m_conn.localDba.DeleteTable(tableName, pk, null, null, null);
 
 
                         CLDBCommon.cESParams par = new CLDBCommon.cESParams();
                         par.SetText(0, "kk", this.thisBook.kk, false, false, null);
                         par.SetInt(1, "mark", 1, false, null);
-                        if (oBindTable.Style == CESEnum_TabStyle.tsTableH) {
+                        if (oBindTable.Style == CESEnum_TabStyle.byRow) {
                             par.SetInt(2, "rn", r - oBindTable.Rng.r1 + 1, false, null);
                             m_conn.localDba.InsertTable(tableName, par, null, null, null);
-                        } else if (oBindTable.Style == CESEnum_TabStyle.tsTableV) {
+                        } else if (oBindTable.Style == CESEnum_TabStyle.byCol) {
                             par.SetInt(2, "rn", c - oBindTable.Rng.c1 + 1, false, null);
                             m_conn.localDba.InsertTable(tableName, par, null, null, null);
                         } else {
@@ -517,16 +517,16 @@ namespace EsWeb.Utility.ESWebCore {
                 //##OCR主信息规范参数类型有0和1
                 if (oFld.OCRPartType == 0) {
                     //重处理
-                    if (oTargetTab.Style != CESEnum_TabStyle.tsOneRow) {
+                    if (oTargetTab.Style != CESEnum_TabStyle.simple) {
 
                         //先看是否已经有行了，如果没有行，需要insert下
-                        if (oTargetTab.Style == CESEnum_TabStyle.tsDataTable) throw new Exception("交叉表暂未实现。");
+                        if (oTargetTab.Style == CESEnum_TabStyle.byRow) throw new Exception("交叉表暂未实现。");
                         // The row or column position is measured from the bound field's range
                         // start. It is 1-based.
-                        var pos = oTargetTab.Style == CESEnum_TabStyle.tsTableH ? r - oBindFld.Rng.r1 + 1 : c - oBindFld.Rng.c1 + 1;
+                        var pos = oTargetTab.Style == CESEnum_TabStyle.byRow ? r - oBindFld.Rng.r1 + 1 : c - oBindFld.Rng.c1 + 1;
                         // This adds rn or cn to the shared key, so the select and the update below
                         // target only that row. It also stays on the key for later binds.
-                        pk.SetInt(1, oTargetTab.Style == CESEnum_TabStyle.tsTableH ? "rn" : "cn", pos);
+                        pk.SetInt(1, oTargetTab.Style == CESEnum_TabStyle.byRow ? "rn" : "cn", pos);
                         var moRs = m_conn.localDba.SelectTable(tableName, tabs[tableName], pk);
                         // A row is inserted only when none exists at that position. Existing rows
                         // are kept, unlike the barcode and card paths.
@@ -534,9 +534,9 @@ namespace EsWeb.Utility.ESWebCore {
                             CLDBCommon.cESParams par = new CLDBCommon.cESParams();
                             par.SetText(0, "kk", this.thisBook.kk, false, false, null);
                             par.SetInt(1, "mark", 1, false, null);
-                            if (oTargetTab.Style == CESEnum_TabStyle.tsTableH) {
+                            if (oTargetTab.Style == CESEnum_TabStyle.byRow) {
                                 par.SetInt(par.count, "rn", pos);
-                            } else if (oTargetTab.Style == CESEnum_TabStyle.tsTableV) {
+                            } else if (oTargetTab.Style == CESEnum_TabStyle.byCol) {
                                 par.SetInt(par.count, "cn", pos);
                             } else { //交叉表没做
                                 throw new Exception("交叉表暂未实现。");
@@ -587,9 +587,9 @@ namespace EsWeb.Utility.ESWebCore {
                     CLDBCommon.cESParams par = new CLDBCommon.cESParams();
                     par.SetText(0, "kk", this.thisBook.kk, false, false, null);
                     par.SetInt(1, "mark", 1, false, null);
-                    if (specTab.Style == CESEnum_TabStyle.tsTableH) {
+                    if (specTab.Style == CESEnum_TabStyle.byRow) {
                         par.SetInt(par.count, "rn", m + 1);
-                    } else if (specTab.Style == CESEnum_TabStyle.tsTableV) {
+                    } else if (specTab.Style == CESEnum_TabStyle.byCol) {
                         par.SetInt(par.count, "cn", m + 1);
                     } else { //交叉表没做
                         throw new Exception("交叉表暂未实现。");

@@ -118,7 +118,7 @@ namespace EsWeb.Utility.ESWebCore
             }
             // The message is only sent when Undo returned a non-blank outMsg.
             if (!string.IsNullOrWhiteSpace(outMsg))
-                Util.SendESMsg(m_conn, CESEnum_IMesop.IM_ESMsg, outMsg);
+                Util.SendESMsg(m_conn, CESEnum_IMesop.esopImMsg, outMsg);
             return true;
         }
 
@@ -506,7 +506,7 @@ namespace EsWeb.Utility.ESWebCore
             m_hAllFormula = m_oWebContentHelper.GetAllFormula(thisBook.kk);
             MakeSheetInfo();
             // The last argument is true only for name, change-password or AD-rebind logins.
-            this.moCalculator = new ESCalculator(ref moTpRoot, ref m_oXlBookData.cells, ref moFormat, ref moIfFormat, m_oXlBookData.sheets, m_oPushResult, m_hAllFormula, this.m_conn.loginInfo.loginType == CESEnum_LoginType.cLoginName || this.m_conn.loginInfo.loginType == CESEnum_LoginType.cChangePwd || this.m_conn.loginInfo.loginType == CESEnum_LoginType.cRebindAD);
+            this.moCalculator = new ESCalculator(ref moTpRoot, ref m_oXlBookData.cells, ref moFormat, ref moIfFormat, m_oXlBookData.sheets, m_oPushResult, m_hAllFormula, this.m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow || this.m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow || this.m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow);
 
             MakeCssInfo(oldCss_);
 
@@ -529,7 +529,7 @@ namespace EsWeb.Utility.ESWebCore
             for (int i = 0; i < m_oESTabs.Count; i++)
             {
                 var tab = m_oESTabs[i];
-                if (tab.Style != CESEnum_TabStyle.Pivot)
+                if (tab.Style != CESEnum_TabStyle.cross)
                 {
                     XlTable T = new XlTable();
                     initTables_1Tab_(ref T, ref tab);
@@ -605,11 +605,11 @@ namespace EsWeb.Utility.ESWebCore
             foreach (XlTable tSrc in src.Tabs)
             {
                 var t = Tabs.GetByName(tSrc.LocalName);
-                if (t.Style != CESEnum_TabStyle.Single)
+                if (t.Style != CESEnum_TabStyle.simple)
                     if (t.Flds.Exists((x => !(x.canEdit == CESEnum_CanEditType.notEdit || x.canEdit == CESEnum_CanEditType.edit || x.canEdit == CESEnum_CanEditType.hidden)))
                         && tSrc.RecNum > t.RecNum)
                     {
-                        ExpandRowCol(tSrc.Style != CESEnum_TabStyle.Vertical ? "addcol" : "addrow", tSrc.RecNum - t.RecNum, t.SheetId - 1, t.Rng.r1 - 1, t.Rng.c1 - 1, true);
+                        ExpandRowCol(tSrc.Style != CESEnum_TabStyle.byCol ? "addcol" : "addrow", tSrc.RecNum - t.RecNum, t.SheetId - 1, t.Rng.r1 - 1, t.Rng.c1 - 1, true);
                     }
             }
 
@@ -624,13 +624,13 @@ namespace EsWeb.Utility.ESWebCore
                     t.MaxRn = tSrc.MaxRn;
                     foreach (var fld in t.Flds)
                     {
-                        if (fld.StdType != CESEnum_StdType.AutoNo && fld.StdType != CESEnum_StdType.RcId && !moCalculator.cellHasFormula(t.SheetId, fld.Rng.r1, fld.Rng.c1) && fld.EditStyle >= 0)
+                        if (fld.StdType != CESEnum_StdType.stdAutoId && fld.StdType != CESEnum_StdType.unknown && !moCalculator.cellHasFormula(t.SheetId, fld.Rng.r1, fld.Rng.c1) && fld.EditStyle >= 0)
                         {
                             XlField fSrc = tSrc.Fld(fld.LocalName);
                             // Vertical and pivot tables step down through the source field's rows;
                             // horizontal and pivot tables step across its columns; single tables
                             // copy one cell.
-                            int rStep = t.Style == CESEnum_TabStyle.Vertical || t.Style == CESEnum_TabStyle.Pivot ? fSrc.Rng.r2 - fSrc.Rng.r1 : 0, cStep = t.Style == CESEnum_TabStyle.Horizontal || t.Style == CESEnum_TabStyle.Pivot ? fSrc.Rng.c2 - fSrc.Rng.c1 : 0;
+                            int rStep = t.Style == CESEnum_TabStyle.byCol || t.Style == CESEnum_TabStyle.cross ? fSrc.Rng.r2 - fSrc.Rng.r1 : 0, cStep = t.Style == CESEnum_TabStyle.byRow || t.Style == CESEnum_TabStyle.cross ? fSrc.Rng.c2 - fSrc.Rng.c1 : 0;
                             for (var r = 0; r <= rStep; r++)
                             {
                                 for (var c = 0; c <= cStep; c++)
@@ -652,7 +652,7 @@ namespace EsWeb.Utility.ESWebCore
                                     //图片 附件
                                     if (!string.IsNullOrEmpty(cell.v))
                                     {
-                                        if (fSrc.BaseType == CESEnum_BaseType.Image && !string.IsNullOrEmpty(cell.src))
+                                        if (fSrc.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(cell.src))
                                         {
                                             //复制图片
                                             cell.v = DateTime.Now.Ticks + "";
@@ -662,9 +662,9 @@ namespace EsWeb.Utility.ESWebCore
                                             // URL-decoding and mapping, resolves inside the
                                             // application root.
                                             if (IsUnderAppRoot(picPath))
-                                                CopyFile(CESEnum_PicOrLink.cPic, picPath, thisBook.kk, cell.v, fld.fldId, fld.sheetId, fld.Rng.r1 + r, fld.Rng.c1 + c);
+                                                CopyFile(CESEnum_PicOrLink.ePic, picPath, thisBook.kk, cell.v, fld.fldId, fld.sheetId, fld.Rng.r1 + r, fld.Rng.c1 + c);
                                         }
-                                        if (fSrc.BaseType == CESEnum_BaseType.Attch)
+                                        if (fSrc.BaseType == CESEnum_BaseType.esBaseTypeLink)
                                         {
                                             //复制附件
                                             cell.v = DateTime.Now.Ticks + "";
@@ -680,13 +680,13 @@ namespace EsWeb.Utility.ESWebCore
                                                     file = file.Substring(file.IndexOf("_") + 1);
                                                     var newPath = m_conn.loginInfo.workDir + Path.DirectorySeparatorChar + cell.v + "_" + file;
                                                     System.IO.File.Copy(path, newPath);
-                                                    CopyFile(CESEnum_PicOrLink.cLink, newPath, thisBook.kk, cell.v, fld.fldId, fld.sheetId, fld.Rng.r1 + r, fld.Rng.c1 + c, cell.txt);
+                                                    CopyFile(CESEnum_PicOrLink.eLink, newPath, thisBook.kk, cell.v, fld.fldId, fld.sheetId, fld.Rng.r1 + r, fld.Rng.c1 + c, cell.txt);
                                                 }
                                             }
                                             else if (!string.IsNullOrEmpty(cellSrc.v) && string.IsNullOrEmpty(cellSrc.src))
                                             {
-                                                var path = GetPicOrLinkFile(cellSrc.v, CESEnum_PicOrLink.cLink);
-                                                CopyFile(CESEnum_PicOrLink.cLink, path, thisBook.kk, cell.v, fld.fldId, fld.sheetId, fld.Rng.r1 + r, fld.Rng.c1 + c, cell.txt);
+                                                var path = GetPicOrLinkFile(cellSrc.v, CESEnum_PicOrLink.eLink);
+                                                CopyFile(CESEnum_PicOrLink.eLink, path, thisBook.kk, cell.v, fld.fldId, fld.sheetId, fld.Rng.r1 + r, fld.Rng.c1 + c, cell.txt);
                                                 cell.src = Util.MakeRelative(path);
                                             }
                                         }
@@ -784,7 +784,7 @@ namespace EsWeb.Utility.ESWebCore
                     return "";
             }
             var name = Path.GetFileName(file);
-            if (type == CESEnum_PicOrLink.cLink)
+            if (type == CESEnum_PicOrLink.eLink)
             {
                 name = name.Substring(name.IndexOf("_") + 1);
             }
@@ -811,7 +811,7 @@ namespace EsWeb.Utility.ESWebCore
             parms.SetInt(7, "sh", sh, false);
             parms.SetInt(8, "r", r, false);
             parms.SetInt(9, "c", c, false);
-            if (type == CESEnum_PicOrLink.cPic)
+            if (type == CESEnum_PicOrLink.ePic)
                 m_oLocalDba.InsertTable("case_pic", parms,null, null, null);
             else
             {

@@ -143,7 +143,7 @@ namespace EsWeb.Utility.ESWebCore {
                         var zz = myq.Find(predicate);
                         // Only ValidField, VBA and Report rules are filtered here; ids of any
                         // other type, or ids not found in RulesAll, stay in the list unchanged.
-                        if (zz != null && (zz.Type== Enum_RuleType.ValidField || zz.Type == Enum_RuleType.VBA || zz.Type == Enum_RuleType.Report)) {
+                        if (zz != null && (zz.Type== Enum_RuleType.eRuleQry || zz.Type == Enum_RuleType.eRuleQry || zz.Type == Enum_RuleType.eRuleQry)) {
                             // A rule whose Op list holds 8 is a start rule: its id is added to
                             // startRules when its start condition holds, whatever else happens to
                             // it below.
@@ -500,7 +500,7 @@ namespace EsWeb.Utility.ESWebCore {
                 int recDiff = 0;
                 // Only expanding tables whose record count changed are adjusted; recDiff is the
                 // number of rows or columns to add, or to remove when negative.
-                if (tab.Style == CESEnum_TabStyle.RowExCol || tab.Style == CESEnum_TabStyle.ColExRow)
+                if (tab.Style == CESEnum_TabStyle.byRow || tab.Style == CESEnum_TabStyle.byCol)
                 {
                     recDiff = tab.RecNum - tab.RecNum0;
                     if (recDiff != 0) //需要进行增删行列处理
@@ -512,7 +512,7 @@ namespace EsWeb.Utility.ESWebCore {
                         bool recIsRow = false;
                         // Row-expanding tables read row attributes ("r2") and column-expanding
                         // tables read column attributes ("c2").
-                        string pre = (tab.Style == CESEnum_TabStyle.RowExCol) ? "r" : "c";
+                        string pre = (tab.Style == CESEnum_TabStyle.byRow) ? "r" : "c";
                         string tabFs = Util.GetAttribute(tabNode, "s");
                         int recNumAtXY;
                         if (tabFs == "1" || tabFs == "1") //格式区没有汇总合并, 取开始行列，扩展行是记录开始列，否则是行

@@ -26,7 +26,7 @@ namespace EsWeb.Utility.ESWebCore
             interval.Name = r.RuleName;
             // Hour intervals are multiplied by 60 and any other unit is used as is. A 2-hour rule
             // gives Sec = 120.
-            interval.Sec = r.IntervalUnit == CESEnum_TimeUnit.Hour ?
+            interval.Sec = r.IntervalUnit == CESEnum_TimeUnit.tuHour ?
                 r.HInterval * 60:
                 r.HInterval;
             interval.HasStopCond = !String.IsNullOrEmpty(r.StopCondText);
@@ -105,7 +105,7 @@ namespace EsWeb.Utility.ESWebCore
             public bool IsQryRuleWithOp(cRuleBase r)
             {
                 // True only when the operation lists share an item and the rule is a query rule.
-                return Util.HasIntersection(r.Op, op2, ",") ? r.RuleType == Enum_RuleType.QRYCAREULE : false;
+                return Util.HasIntersection(r.Op, op2, ",") ? r.RuleType == Enum_RuleType.eRuleQrySimple : false;
 
             }
         }

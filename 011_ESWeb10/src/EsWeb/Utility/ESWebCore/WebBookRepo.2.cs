@@ -32,8 +32,8 @@ namespace EsWeb.Utility.ESWebCore
             {
                 RtId = rtId,
                 IsLink = isLink,
-                Visible = m_conn.loginInfo.loginType != CESEnum_LoginType.cotPad,
-                isWps = m_conn.loginInfo.loginType == CESEnum_LoginType.cotWPS,
+                Visible = m_conn.loginInfo.loginType != CESEnum_LoginType.logIESWeb,
+                isWps = m_conn.loginInfo.loginType == CESEnum_LoginType.logWpsJsCln,
                 wftId = wftId
             };
 
@@ -133,7 +133,7 @@ namespace EsWeb.Utility.ESWebCore
             //记录个人数据最近使用
             if (recentUseNum > 0)
             {
-                oESM.SaveURecent(m_conn.loginInfo.userId, Enum_URecType.cotRt, rtId, recentUseNum);
+                oESM.SaveURecent(m_conn.loginInfo.userId, Enum_URecType.eRecTmpOpen, rtId, recentUseNum);
                 Debug.WriteLine("end Save" + DateTime.Now.ToString("HH:mm:ss:fff"));
             }
             return true;
@@ -185,7 +185,7 @@ namespace EsWeb.Utility.ESWebCore
                         if (xFld.IsSignature && xFld.CtlType == CESxlEnum_ctlType.eXlSignature)
                         {
                             int sheetId = xFld.sheetId - 1;
-                            if (xTab.Style == CESEnum_TabStyle.cotForm)
+                            if (xTab.Style == CESEnum_TabStyle.simple)
                             {
                                 int row = xFld.Rng.r1 - 1;
                                 int col = xFld.Rng.c1 - 1;
@@ -214,10 +214,10 @@ namespace EsWeb.Utility.ESWebCore
             {
                 if (thisBook.IsReadOnly)
                     return;
-                bool isOpenCase = m_conn.loginInfo.loginType == CESEnum_LoginType.cotWkb || m_conn.loginInfo.loginType == CESEnum_LoginType.cotCalServer
-                    || m_conn.loginInfo.loginType == CESEnum_LoginType.cotFlow || m_conn.loginInfo.loginType == CESEnum_LoginType.cotPendingApp
-                    || m_conn.loginInfo.loginType == CESEnum_LoginType.cotPrint || m_conn.loginInfo.loginType == CESEnum_LoginType.cotQrySrv
-                    || m_conn.loginInfo.loginType == CESEnum_LoginType.cotWPS;
+                bool isOpenCase = m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow
+                    || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logIESWeb
+                    || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow
+                    || m_conn.loginInfo.loginType == CESEnum_LoginType.logWpsJsCln;
                 foreach (var table in Tabs)
                 {
                     foreach (var field in table.Flds)
@@ -232,15 +232,15 @@ namespace EsWeb.Utility.ESWebCore
                             int col = field.Rng.c1 - 1;
                             foreach (var propBind in field.PropBinds)
                             {
-                                if (propBind.Type == FldPropType.bdfReadRD)
+                                if (propBind.Type == FldPropType.Base64)
                                 {
-                                    if (table.Style == CESEnum_TabStyle.cotForm)
+                                    if (table.Style == CESEnum_TabStyle.simple)
                                     {
                                         var cell = this.m_oXlBookData.cells[sheetId][row][col];
                                         string v = cell.v;
                                         FldPropBind(sheetId, row, col, isOpenCase ? new List<string>() : null, RefreshRuleDataAfterPropBind: !string.IsNullOrEmpty(fillFlds));
                                     }
-                                    else if (table.Style == CESEnum_TabStyle.cotTable)
+                                    else if (table.Style == CESEnum_TabStyle.byRow)
                                     {
                                         for (int r = field.Rng.r1; r <= field.Rng.r2; r++)
                                         {
@@ -249,7 +249,7 @@ namespace EsWeb.Utility.ESWebCore
                                             FldPropBind(sheetId, r - 1, col, isOpenCase ? new List<string>() : null, RefreshRuleDataAfterPropBind: !string.IsNullOrEmpty(fillFlds));
                                         }
                                     }
-                                    else if (table.Style == CESEnum_TabStyle.cotForm4 && field.Rng.c1 == field.Rng.c2)//列表中的属性绑定
+                                    else if (table.Style == CESEnum_TabStyle.simple && field.Rng.c1 == field.Rng.c2)//列表中的属性绑定
                                     {
                                         for (int c = field.Rng.c1; c <= field.Rng.c2; c++)
                                         {
@@ -321,7 +321,7 @@ namespace EsWeb.Utility.ESWebCore
                         {
                             //带回数据，将要留空的字段赋成原始值，替换要保存的值
                             string calFldL = "F" + fld.Id;
-                            if (tab.Style == CESEnum_TabStyle.cotForm)
+                            if (tab.Style == CESEnum_TabStyle.simple)
                             {
                                 string sql = "select " + calFldL + " from " + tTabL + " where kk='" + sLastKK.Replace("'", "''") + "'";
                                 using (IESRecordset rs = m_oLocalDba.ExecQuery(sql, PP))
@@ -340,7 +340,7 @@ namespace EsWeb.Utility.ESWebCore
 
                             Pubfunc.f_appItemToList(calFldL, ref ss, ",", false);
                             Pubfunc.f_appItemToList(calFldL, ref ss2, ",", false);
-                            if (tab.Style == CESEnum_TabStyle.cotForm4)
+                            if (tab.Style == CESEnum_TabStyle.simple)
                             {
                                 Pubfunc.f_appItemToList(calFldL, ref ffs[fld.HeadMark], ",", false);
                             }
@@ -348,17 +348,17 @@ namespace EsWeb.Utility.ESWebCore
                     }
 
                     //插入明细数据
-                    if (tab.Style != CESEnum_TabStyle.cotForm && ss.Length > 0)
+                    if (tab.Style != CESEnum_TabStyle.simple && ss.Length > 0)
                     {
                         bNoClearDetail = true;
                         int iL = 0;
-                        if (tab.Style == CESEnum_TabStyle.cotForm4)
+                        if (tab.Style == CESEnum_TabStyle.simple)
                         {
                             iL = 2;
                         }
                         for (int i = 0; i <= iL; i++)
                         {
-                            if (tab.Style == CESEnum_TabStyle.cotForm4)
+                            if (tab.Style == CESEnum_TabStyle.simple)
                             {
                                 ss = ffs[i];
                                 tTabL = "T" + tab.Id + "_" + i;
@@ -366,7 +366,7 @@ namespace EsWeb.Utility.ESWebCore
                             if (!string.IsNullOrEmpty(ss))
                             {
                                 ss = "rn," + ss;
-                                if (tab.Style == CESEnum_TabStyle.cotForm4 && i == 0)
+                                if (tab.Style == CESEnum_TabStyle.simple && i == 0)
                                 {
                                     ss = "cn," + ss;
                                 }
@@ -507,12 +507,12 @@ namespace EsWeb.Utility.ESWebCore
                     object v = TransPara[key][0];
                     tTabL = "T" + tabProp.Id;
                     calFldL = "F" + fldProp.Id;
-                    if (tabProp.Style == CESEnum_TabStyle.cotForm4)
+                    if (tabProp.Style == CESEnum_TabStyle.simple)
                     {
                         tTabL = tTabL + "_" + fldProp.HeadMark;
                     }
 
-                    if (tabProp.Style == CESEnum_TabStyle.cotForm)
+                    if (tabProp.Style == CESEnum_TabStyle.simple)
                     {
                         if (v != null && v.ToString() != "")//表单类型保存到表格数据区
                         {
@@ -576,7 +576,7 @@ namespace EsWeb.Utility.ESWebCore
                         if (j == 0)
                         {
                             fs = "kk,rn";
-                            if (tabProp.Style == CESEnum_TabStyle.cotForm4)
+                            if (tabProp.Style == CESEnum_TabStyle.simple)
                             {
                                 if (fldProp.HeadMark == 0)
                                     fs = fs + ",cn";
@@ -599,7 +599,7 @@ namespace EsWeb.Utility.ESWebCore
                             string name = names[j];
                             fldProp = GetFldObj(name, m_oESTabs, ref tabProp);
                             int posRow = i, posCol = 1;
-                            if (tabProp.Style == CESEnum_TabStyle.cotForm4 && fldProp.HeadMark == 0)
+                            if (tabProp.Style == CESEnum_TabStyle.simple && fldProp.HeadMark == 0)
                             {
                                 posRow = (i - 1) / orgRowCntLast + 1;
                                 posCol = (i - 1) % orgRowCntLast + 1;
@@ -608,7 +608,7 @@ namespace EsWeb.Utility.ESWebCore
                             if (j == 0)
                             {
                                 vs = "'" + kk + "', " + posRow;
-                                if (tabProp.Style == CESEnum_TabStyle.cotForm4 && fldProp.HeadMark == 0)
+                                if (tabProp.Style == CESEnum_TabStyle.simple && fldProp.HeadMark == 0)
                                 {
                                     vs = vs + ", " + posCol;
                                 }
@@ -716,7 +716,7 @@ namespace EsWeb.Utility.ESWebCore
                 for (int j = 0; j < tab.Fields.Count; j++)
                 {
                     ESRtField fld = tab.Fields[j];
-                    if (fld.LinkType != Enum_LinkType.cotNone)
+                    if (fld.LinkType != Enum_LinkType.enolink)
                     {
                         int fldId = fld.Id;
                         Pubfunc.f_appItemToList(fldId.ToString(), ref linkFlds, ",", false);

@@ -115,10 +115,10 @@ namespace EsWeb.Utility.ESWebCore
             string protectTs = "";
             switch (prop.ProtectType)
             {
-                case CESEnum_ProtectType.WholeBook:
+                case CESEnum_ProtectType.protectAll:
                     protectTs = "*";
                     break;
-                case CESEnum_ProtectType.No:
+                case CESEnum_ProtectType.noProtect:
                     protectTs = "";
                     break;
                 default:
@@ -141,7 +141,7 @@ namespace EsWeb.Utility.ESWebCore
                     break;
             }
             // Formula locking is turned off when the template protects nothing.
-            if (prop.ProtectType == CESEnum_ProtectType.No && prop.LockFormula == true)
+            if (prop.ProtectType == CESEnum_ProtectType.noProtect && prop.LockFormula == true)
             {
                 thisBook.LockFormula = false;
             }
@@ -273,7 +273,7 @@ namespace EsWeb.Utility.ESWebCore
             thisBook.PopWinOnSave = oTmp.Prop.PopWinOnSave;
             thisBook.NoSaveNoPrint = oTmp.Prop.NoSaveNoPrint;
             // A print prompt needs both the print right and a template setting other than No.
-            thisBook.PromptPrint = thisBook.canPrintCase && (oTmp.Prop.PromptPrint != CESEnum_PromptPrint.No) ? true : false;
+            thisBook.PromptPrint = thisBook.canPrintCase && (oTmp.Prop.PromptPrint != CESEnum_PromptPrint.noneAutoPrint) ? true : false;
             thisBook.PromptNext = oTmp.Prop.PromptNext;
             thisBook.PromptNextSilent = oTmp.Prop.PromptNextSilent;
             thisBook.CheckValid = oTmp.Prop.CheckValid;
@@ -307,7 +307,7 @@ namespace EsWeb.Utility.ESWebCore
             // LocalUnprotect cancels it, and exporting is always disabled for them.
             if (oTmp.QryOnly)
             {
-                thisBook.ProtectOnExport = oTmp.Prop.ProtectType != CESEnum_ProtectType.No;
+                thisBook.ProtectOnExport = oTmp.Prop.ProtectType != CESEnum_ProtectType.noProtect;
                 if (oTmp.Prop.LocalUnprotect)
                 {
                     thisBook.ProtectOnExport = false;
@@ -332,7 +332,7 @@ namespace EsWeb.Utility.ESWebCore
                 thisBook.CanUnLock = userTmpAcl.canUnLock;
             }
             //保护与不保护的权限
-            if (oTmp.Prop.ProtectType != CESEnum_ProtectType.No)
+            if (oTmp.Prop.ProtectType != CESEnum_ProtectType.noProtect)
             {
                 // Only admins or designers can unprotect. This also requires the system to allow
                 // it and the user's id to be in the template's designer id list.
@@ -410,7 +410,7 @@ namespace EsWeb.Utility.ESWebCore
             var list = new List<object>();
             foreach (var tbl in rtTables)
             {
-                if (tbl.Style != CESEnum_TabStyle.Row)
+                if (tbl.Style != CESEnum_TabStyle.byRow)
                 {
                     continue;
                 }
@@ -434,13 +434,13 @@ namespace EsWeb.Utility.ESWebCore
             string strCss = oRepo.GetCss(thisBook.RtId);
             if (string.IsNullOrEmpty(strCss))
             {
-                m_err.SetError(-1, mRm.GetString("R84216"), "", CESEnum_ErrType.UNSPECIFIED);
+                m_err.SetError(-1, mRm.GetString("R84216"), "", CESEnum_ErrType.Customed);
                 return false;
             }
             // "a" marks a template without central style content.
             if (strCss == "a") //如果为无中心样式
             {
-                m_err.SetError(-1, mRm.GetString("R84217"), "", CESEnum_ErrType.UNSPECIFIED);
+                m_err.SetError(-1, mRm.GetString("R84217"), "", CESEnum_ErrType.Customed);
                 return false;
             }
             //如果为有中心样式
@@ -451,7 +451,7 @@ namespace EsWeb.Utility.ESWebCore
             }
             catch (Exception e)
             {
-                m_err.SetError(-1, mRm.GetString("R84218")+ e.Message, "", CESEnum_ErrType.UNSPECIFIED);
+                m_err.SetError(-1, mRm.GetString("R84218")+ e.Message, "", CESEnum_ErrType.Customed);
             }
             XmlElement teRoot = xde.DocumentElement;
 
@@ -500,8 +500,8 @@ namespace EsWeb.Utility.ESWebCore
             // Sheet info must exist before the calculator, which takes m_oXlBookData.sheets.
             MakeSheetInfo();
             moCalculator = new ESCalculator(ref TpRoot, ref m_oXlBookData.cells, ref moFormat, ref moIfFormat, m_oXlBookData.sheets, m_oPushResult, m_hAllFormula,
-                m_conn.loginInfo.loginType == CESEnum_LoginType.Page || m_conn.loginInfo.loginType == CESEnum_LoginType.Partner
-                || m_conn.loginInfo.loginType == CESEnum_LoginType.WX);
+                m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb || m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb
+                || m_conn.loginInfo.loginType == CESEnum_LoginType.logWx);
             MakeCssInfo(hFldsCss);
             MakeAutoFilterInfo();
             return true;
@@ -558,8 +558,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             m_hAllFormula = m_oWebContentHelper.GetAllFormula(thisBook.kk);
             moCalculator = new ESCalculator(ref moTpRoot, ref m_oXlBookData.cells, ref moFormat, ref moIfFormat, m_oXlBookData.sheets, m_oPushResult, m_hAllFormula,
-                m_conn.loginInfo.loginType == CESEnum_LoginType.Page || m_conn.loginInfo.loginType == CESEnum_LoginType.Partner
-                || m_conn.loginInfo.loginType == CESEnum_LoginType.WX);
+                m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb || m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb
+                || m_conn.loginInfo.loginType == CESEnum_LoginType.logWx);
             GetTables();
         }
 

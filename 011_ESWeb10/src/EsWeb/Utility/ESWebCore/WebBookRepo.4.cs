@@ -29,7 +29,7 @@ namespace EsWeb.Utility.ESWebCore
         {
             if (AppApplyConditionFormat==false)
             {
-                if (m_conn.loginInfo.loginType == CESEnum_LoginType.Batch || m_conn.loginInfo.loginType == CESEnum_LoginType.BillPrintNew || m_conn.loginInfo.loginType == CESEnum_LoginType.BillPrintTuning)
+                if (m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC)
                 {
                     return;
                 }
@@ -75,7 +75,7 @@ namespace EsWeb.Utility.ESWebCore
                 sh.no = shId - 1;
                 sh.isHide = isHide;
                 sh.bg = shNode.GetAttribute("bg");
-                sh.protect = thisBook.ProtectType == CESEnum_ProtectType.protectall || (Util.Attr(shNode, "p", 0) == 1 && thisBook.ProtectType == CESEnum_ProtectType.protectconfig);
+                sh.protect = thisBook.ProtectType == CESEnum_ProtectType.protectAll || (Util.Attr(shNode, "p", 0) == 1 && thisBook.ProtectType == CESEnum_ProtectType.protectPartial);
                 //start for text range
                 int rngPramsR1, rngPramsR2, rngPramsC1, rngPramsC2;
                 rngPramsR1 = 0; rngPramsR2 = 0; rngPramsC1 = 0; rngPramsC2 = 0;
@@ -550,7 +550,7 @@ namespace EsWeb.Utility.ESWebCore
                 // GetByName result is used without a null check, so every table name must exist.
                 tab = m_oTabs.GetByName(tabFldsList[idx].Split(':')[0]);
                 tabFlds = tabFldsList[idx].Split(':')[1];
-                if (tab.Style == CESEnum_TabStyle.Single)
+                if (tab.Style == CESEnum_TabStyle.simple)
                 {
                     showData_1_(tab, CallByOpenCase, tabFlds, "", "", callForDecode, false, false, false);
                 }
@@ -558,7 +558,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     showData_match(tab, CallByOpenCase, tabFlds, true, "", "", false, false, false, false);
                 }
-                else if (tab.Style == CESEnum_TabStyle.Float || tab.Style == CESEnum_TabStyle.Fixed)
+                else if (tab.Style == CESEnum_TabStyle.simple || tab.Style == CESEnum_TabStyle.simple)
                 {
                     showData_n_(tab, CallByOpenCase, tabFlds, "", 1, "", "", false, false, false, false);
                 }

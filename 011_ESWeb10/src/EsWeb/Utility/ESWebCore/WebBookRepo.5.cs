@@ -101,7 +101,7 @@ namespace EsWeb.Utility.ESWebCore
                             // A cleared drop-down goes back to plain textbox (0) for sttBm fields,
                             // because stdType2TdStyleNew would map sttBm straight back to a
                             // drop-down.
-                            if (f.StdType == CESEnum_StdType.sttBm)
+                            if (f.StdType == CESEnum_StdType.std2dBarcode)
                             {
                                 tdStyle = 0;
                             }
@@ -182,8 +182,8 @@ namespace EsWeb.Utility.ESWebCore
                     // Link and picture values are not passed to the formatter; they get their text
                     // and src from the handlers below.
                     if ((sNewV != null) && sNewV.Length > 0 &&
-                        !(enBaseType == CESEnum_BaseType.esTypeInterlink ||
-                          enBaseType == CESEnum_BaseType.esTypePic))
+                        !(enBaseType == CESEnum_BaseType.esBaseTypeLink ||
+                          enBaseType == CESEnum_BaseType.esBaseTypePic))
                     {
                         try
                         {
@@ -217,14 +217,14 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     // Cells locked at -3 or lower are not pushed to the client unless the login
                     // type is one of the three "Wi" types.
-                    if (!(m_conn.loginInfo.loginType == CESEnum_LoginType.sltDataAndWi ||
-                          m_conn.loginInfo.loginType == CESEnum_LoginType.sltDataStdWi ||
-                          m_conn.loginInfo.loginType == CESEnum_LoginType.sltWebWi))
+                    if (!(m_conn.loginInfo.loginType == CESEnum_LoginType.logPC ||
+                          m_conn.loginInfo.loginType == CESEnum_LoginType.logPC ||
+                          m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb))
                     {
                         return;
                     }
                 }
-                else if (enBaseType == CESEnum_BaseType.esTypePic)
+                else if (enBaseType == CESEnum_BaseType.esBaseTypePic)
                 {
                     if (sNewV != "")
                     {
@@ -236,7 +236,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
                     srcFile = oCell.src;
                 }
-                else if (enBaseType == CESEnum_BaseType.esTypeInterlink) //url
+                else if (enBaseType == CESEnum_BaseType.esBaseTypeLink) //url
                 {
                     if (sNewV != "")
                     {
@@ -256,7 +256,7 @@ namespace EsWeb.Utility.ESWebCore
                     m_oPushResult.PushCell(ref mhResult, sh, r, c, (int) enBaseType, fldId, sNewV, displayV,
                         createdropdown, (stateChanged ? tdStyle.ToString() : ""), sn, mia, srcFile, "",
                         appendUpdStack);
-                    if (enBaseType == CESEnum_BaseType.esTypeInterlink)
+                    if (enBaseType == CESEnum_BaseType.esBaseTypeLink)
                     {
                         //不能用:sNewV.StartWith("http://")来判断，可能手工修改过str
                         if (!string.IsNullOrEmpty(sNewV) && sNewV.StartsWith("L"))
@@ -374,10 +374,10 @@ namespace EsWeb.Utility.ESWebCore
             //*****************值格式化//
             string sNewV = v;
             CESEnum_BaseType enBaseType = f.BaseType;
-            if (!string.IsNullOrEmpty(sNewV) && enBaseType != CESEnum_BaseType.esTypeInterlink &&
-                enBaseType != CESEnum_BaseType.esTypePic)
+            if (!string.IsNullOrEmpty(sNewV) && enBaseType != CESEnum_BaseType.esBaseTypeLink &&
+                enBaseType != CESEnum_BaseType.esBaseTypePic)
             {
-                if (enBaseType == CESEnum_BaseType.esTypeDateTime)
+                if (enBaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     //处理 mysql 插入 datetime格式为2014-01-01 00:00:00时报错
                     if (sNewV.IndexOf("00:00:00", StringComparison.Ordinal) != -1)
@@ -407,7 +407,7 @@ namespace EsWeb.Utility.ESWebCore
                         }
                     }
                 }
-                if (enBaseType == CESEnum_BaseType.esTypeDateTime)
+                if (enBaseType == CESEnum_BaseType.esBaseTypeDate)
                 {
                     //日期,必须放上面
                     double iTest = 0;
@@ -420,7 +420,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
 
                 }
-                else if (enBaseType == CESEnum_BaseType.esTypeFloat)
+                else if (enBaseType == CESEnum_BaseType.esBaseTypeNum)
                 {
                     double dTest = 0;
                     // Float values are rewritten in the current culture's default form; for
@@ -509,7 +509,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
                     switch (style)
                     {
-                        case CESEnum_TabStyle.tsColumn:
+                        case CESEnum_TabStyle.byCol:
                             // Column-style tables write attributes only to the top-left cell and
                             // merge the rest of the field range into it.
                             if (r2 > r1 || c2 > c1)
@@ -523,7 +523,7 @@ namespace EsWeb.Utility.ESWebCore
                                 ProcCellInTab_setAtt_(sh, r1, c1, oFNode, "00", "");
                             }
                             break;
-                        case CESEnum_TabStyle.tsVerticalRecord:
+                        case CESEnum_TabStyle.byCol:
 
                             // For record tables every row (or column) of the range gets the field,
                             // with expansion marks; only the first one is flagged firstRow so that
@@ -538,7 +538,7 @@ namespace EsWeb.Utility.ESWebCore
                                 }
                             }
                             break;
-                        case CESEnum_TabStyle.tsHorizonRecord:
+                        case CESEnum_TabStyle.byRow:
                             hasMerge = r2 > r1;
                             for (int c = c1; c <= c2; c++)
                             {
@@ -549,7 +549,7 @@ namespace EsWeb.Utility.ESWebCore
                                 }
                             }
                             break;
-                        case CESEnum_TabStyle.tsTwoDirRecord:
+                        case CESEnum_TabStyle.cross:
                             switch (hm)
                             {
                                 case 0:
@@ -642,11 +642,11 @@ namespace EsWeb.Utility.ESWebCore
             // first that is set applies.
             if (rtFld.isUrl) //2012-8-10,15:38:17
             {
-                oCell.bt = ((int) Enum_baseType.esTypeHyperLink).ToString();
+                oCell.bt = ((int) Enum_baseType.esTypeLink).ToString();
             }
             else if (rtFld.InputFingerPrint) //2014-12-17 16:22:26
             {
-                oCell.bt = ((int) Enum_baseType.esTypeFP).ToString();
+                oCell.bt = ((int) Enum_baseType.esTypeFp).ToString();
             }
             else if (rtFld.Is2dBarcode) //2013-5-24,16:22:17
             {
@@ -662,14 +662,14 @@ namespace EsWeb.Utility.ESWebCore
                 foreach (ESRtFldStd bcStd in rtFld.m_oFldStdList)
                 {
                     //查询这种设置遍历判断二维码的编辑方式(0:无判断, 1:加密打印模式, 2:录入编辑模式
-                    if (bcStd.StdType == CESEnum_StdType.sttESStd2dBarCode)
+                    if (bcStd.StdType == CESEnum_StdType.std2dBarcode)
                     {
-                        if (bcStd.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.usetSYM)
+                        if (bcStd.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.kUseTypeIsEncode)
                         {
                             enBaseType = Enum_baseType.esType2dBarcode;
                             oCell.barcodeMia = bcStd.BarcodeMia ? "1" : "0";
                         }
-                        else if (bcStd.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.usetJM)
+                        else if (bcStd.UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.kUseTypeIsDecode)
                         {
                             enBaseType = Enum_baseType.esTypeEncode;
                         }
@@ -753,41 +753,41 @@ namespace EsWeb.Utility.ESWebCore
             editStyle tdStyle = editStyle.textbox;
             switch (f.StdType)
             {
-                case CESEnum_StdType.sttBm:
+                case CESEnum_StdType.std2dBarcode:
                     tdStyle = editStyle.dropdown;
                     break;
-                case CESEnum_StdType.sttJgdm:
+                case CESEnum_StdType.stdOCR:
                     tdStyle = editStyle.tree;
                     break;
-                case CESEnum_StdType.sttLd:
+                case CESEnum_StdType.stdOCR:
                     tdStyle = editStyle.list;
                     break;
-                case CESEnum_StdType.sttAutoComp:
+                case CESEnum_StdType.stdDynamic:
                     tdStyle = editStyle.@dynamic;
                     break;
-                case CESEnum_StdType.sttNone:
+                case CESEnum_StdType.unknown:
                     break;
-                case CESEnum_StdType.sttESStd2dBarCode:
+                case CESEnum_StdType.std2dBarcode:
                     tdStyle = editStyle.k2dBarcodeUseTypeDecode; //2013-7-23 19:19:39 
                     // Only the first standard in the list decides between the decode and encode
                     // barcode styles.
                     if (f.m_oFldStdList != null)
                     {
-                        if (f.m_oFldStdList.Item(0).UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.usetJM)
+                        if (f.m_oFldStdList.Item(0).UseTypeOf2dBarcode == CesEnum_UseTypeOf2dBarcode.kUseTypeIsDecode)
                         {
                             tdStyle = editStyle.k2dBarcodeUseTypeEncode; //2013-7-23 19:19:39 
                         }
                     }
                     break;
-                case CESEnum_StdType.sttCollDatas:
+                case CESEnum_StdType.stdInfoCollection:
                     tdStyle = editStyle.infoCollection;
                     break;
-                case CESEnum_StdType.sttConfirmer: //签名栏 
+                case CESEnum_StdType.stdSignature: //签名栏 
                     tdStyle = editStyle.sign; //签名栏
                     break;
-                case CESEnum_StdType.sttPic:
+                case CESEnum_StdType.stdOCR:
                     break;
-                case CESEnum_StdType.sttEnhanceControl: //增强控件
+                case CESEnum_StdType.stdFormControl: //增强控件
                     tdStyle = editStyle.formControl;
                     //增强控件，编辑按钮
                     break;

@@ -270,7 +270,7 @@ namespace EsWeb.Utility.ESWebCore
             int r2 = Util.GetAttributeInt(t, insertFlag + "2", 0);
             XmlNode t0 = null;
 
-            if (t.GetAttribute("s") == Util.Val(CESEnum_TabStyle.Grd_FreeCol))
+            if (t.GetAttribute("s") == Util.Val(CESEnum_TabStyle.byCol))
             {
                 t0 = t.SelectSingleNode("f[@hm=0]");
                 r1 = Util.GetAttributeInt(t0, insertFlag + "1", 0);
@@ -416,7 +416,7 @@ namespace EsWeb.Utility.ESWebCore
                 foreach (int i in rowLst)
                 {
                     //固定行page每个fld的range直接clear
-                    if (tab.Style == CESEnum_TabStyle.Grd_FixRow)
+                    if (tab.Style == CESEnum_TabStyle.byRow)
                     {
                         xlrng.r1 = i;
                         xlrng.r2 = i;
@@ -463,7 +463,7 @@ namespace EsWeb.Utility.ESWebCore
                             if (clearVal && !string.IsNullOrEmpty(v))
                             {
                                 workDone = true;
-                                if (baseType == CESEnum_BaseType.Picture || baseType == CESEnum_BaseType.LinkFile)
+                                if (baseType == CESEnum_BaseType.esBaseTypePic || baseType == CESEnum_BaseType.esBaseTypeLink)
                                 {
                                     //保存文件名，以便删掉记录
                                     delPicList.Add(new Tuple<string, int, int>(v, r, c));
@@ -481,13 +481,13 @@ namespace EsWeb.Utility.ESWebCore
                     }
                 }
             //删除特殊附属数据，二进制文件  图片 和link
-            if (baseType == CESEnum_BaseType.Picture || baseType == CESEnum_BaseType.LinkFile)
+            if (baseType == CESEnum_BaseType.esBaseTypePic || baseType == CESEnum_BaseType.esBaseTypeLink)
             {
                 if (delPicList.Count > 0)
                 {
                     // The table name is picked from a fixed pair, so no input text goes into it.
                     string table_name = baseType ==
-                        CESEnum_BaseType.Picture ? "case_pic" : "case_link";
+                        CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
                     cESParams param = new cESParams();
                     foreach (var filename in delPicList)
                     {
@@ -765,10 +765,10 @@ namespace EsWeb.Utility.ESWebCore
                     if (r1 <= fRng.r2 && c1 <= fRng.c2 && r2 >= fRng.r1 && c2 >= fRng.c1)
                     {
                          inWenRngPrev = true;
-                        if (wenFd.Style == CESEnum_TabStyle.Grd_FreeCol)
-                            style = wf.headMark == 1 ? CESEnum_TabStyle.Grd_FixRow :
-                                    (wf.headMark == 2 ? CESEnum_TabStyle.Grd_FixCol :
-                                    CESEnum_TabStyle.Grd_FreeCol);
+                        if (wenFd.Style == CESEnum_TabStyle.byCol)
+                            style = wf.headMark == 1 ? CESEnum_TabStyle.byRow :
+                                    (wf.headMark == 2 ? CESEnum_TabStyle.byCol :
+                                    CESEnum_TabStyle.byCol);
                         else
                             style = wenFd.Style;
                         f = wf;
@@ -796,9 +796,9 @@ namespace EsWeb.Utility.ESWebCore
             {
                 int logicRow = int.Parse(kvp.Key);
                 int rc = int.Parse(kvp.Value);
-                int baseNum = (t.Style != CESEnum_TabStyle.Grd_FixRow ?
+                int baseNum = (t.Style != CESEnum_TabStyle.byRow ?
                     t.Rng.c1 : t.Rng.r1) + logicRow - 1;
-                ExpandForm(t.Style != CESEnum_TabStyle.Grd_FixRow ? "c" : "r", 
+                ExpandForm(t.Style != CESEnum_TabStyle.byRow ? "c" : "r", 
                     rc, baseNum, oldtab,false);
                 count += rc;
             }
@@ -809,12 +809,12 @@ namespace EsWeb.Utility.ESWebCore
 
         internal void ExpandRng(XlRng rng, CESEnum_TabStyle style, int recordNum)
         {
-            if (style == CESEnum_TabStyle.Grd_FixRow)//行 增加 row
+            if (style == CESEnum_TabStyle.byRow)//行 增加 row
             {
                 // Only FixRow and FixCol ranges grow; any other style leaves the range unchanged.
                 rng.r2 = rng.r2 + recordNum;
             }
-            else if (style == CESEnum_TabStyle.Grd_FixCol)
+            else if (style == CESEnum_TabStyle.byCol)
             {
                 rng.c2 = rng.c2 + recordNum;
             }

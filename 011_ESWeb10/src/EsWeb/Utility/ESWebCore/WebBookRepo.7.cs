@@ -41,7 +41,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 ESRtTable rtt = m_oESTabs[i];
                 //遍历所有报表
-                if (rtt.Style != CESEnum_TabStyle.StyleList)
+                if (rtt.Style != CESEnum_TabStyle.byRow)
                 {
                     t = new XlTable();
                     initTables_1Tab_(ref t, ref rtt, fldHasAuth, -1, oRecAuthExp);
@@ -143,7 +143,7 @@ namespace EsWeb.Utility.ESWebCore
                         // id for list-style tables so it matches the split table names. For
                         // example, rttId 12 and rtfId 34 give "T12.F34".
                         key = "T" + recs.get_fields(0) +
-                            (Convert.ToInt32(recs.get_fields(3))== ((int)CESEnum_TabStyle.StyleList) ? "_" + recs.get_fields(4) : "") + ".F" + recs.get_fields(1);
+                            (Convert.ToInt32(recs.get_fields(3))== ((int)CESEnum_TabStyle.byRow) ? "_" + recs.get_fields(4) : "") + ".F" + recs.get_fields(1);
                         // A field hit by several rules keeps them all, joined in query order, e.g.
                         // "101,105".
                         if (h.ContainsKey(key))
@@ -199,7 +199,7 @@ namespace EsWeb.Utility.ESWebCore
                     while (!recs.eof)
                     {
                         sKey = "T" + recs.get_fields(0) +
-                            (Convert.ToInt32(recs.get_fields(3))== ((int)CESEnum_TabStyle.StyleList) ? "_" + recs.get_fields(4) : "") + ".F" + recs.get_fields(1);
+                            (Convert.ToInt32(recs.get_fields(3))== ((int)CESEnum_TabStyle.byRow) ? "_" + recs.get_fields(4) : "") + ".F" + recs.get_fields(1);
                         sVal = "T" + recs.get_fields(5) + ".F" + recs.get_fields(2);
                         if (h.ContainsKey(sKey))
                         {
@@ -255,7 +255,7 @@ namespace EsWeb.Utility.ESWebCore
                     while (!recs.eof)
                     {
                         sKey = "T" + recs.get_fields(0) +
-                            (Convert.ToInt32(recs.get_fields(3))== ((int)CESEnum_TabStyle.StyleList) ? "_" + recs.get_fields(4) : "") + ".F" + recs.get_fields(1);
+                            (Convert.ToInt32(recs.get_fields(3))== ((int)CESEnum_TabStyle.byRow) ? "_" + recs.get_fields(4) : "") + ".F" + recs.get_fields(1);
                         sVal = "T" + recs.get_fields(5) + ".F" + recs.get_fields(2);
                         if (h.ContainsKey(sKey))
                         {
@@ -309,7 +309,7 @@ namespace EsWeb.Utility.ESWebCore
             for (int i = 0; i < m_oTabs.Count; i++)
             {
                 XlTable t = m_oTabs.Item(i);
-                if (t.Style == CESEnum_TabStyle.StyleHorizontal || t.Style == CESEnum_TabStyle.StyleVertical)
+                if (t.Style == CESEnum_TabStyle.byRow || t.Style == CESEnum_TabStyle.byCol)
                 {
                     string sql = "select count(*) as num from " + t.LocalName + " where kk=? ";
                     using (IESRecordset recs = m_oLocalDba.ExecQuery(sql, parm))
@@ -321,13 +321,13 @@ namespace EsWeb.Utility.ESWebCore
                     int needExpandRn = recNum - t.RecNum;
                     if (needExpandRn > 0)
                     {
-                        int endRn = t.Style == CESEnum_TabStyle.StyleHorizontal ? t.Rng.r2 : t.Rng.c2;
+                        int endRn = t.Style == CESEnum_TabStyle.byRow ? t.Rng.r2 : t.Rng.c2;
                         // For tables with more than two lines, new lines go in before the last
                         // line rather than after it.
                         if (t.RecNum > 2) endRn = endRn - 1;
 
                         XmlElement tabNd = moTsNode.SelectSingleNode("t[@i='" + t.TabId + "']") as XmlElement;
-                        ExpandForm((t.Style == CESEnum_TabStyle.StyleHorizontal ? "r" : "c"), needExpandRn, endRn
+                        ExpandForm((t.Style == CESEnum_TabStyle.byRow ? "r" : "c"), needExpandRn, endRn
                             , tabNd, true, true, true);
                     }
                 }
@@ -380,20 +380,20 @@ namespace EsWeb.Utility.ESWebCore
             if (needExpandRn>0)
             {
                 int endRn = 0;
-                if (style == CESEnum_TabStyle.StyleHorizontal) endRn = t.Rng.r2;
+                if (style == CESEnum_TabStyle.byRow) endRn = t.Rng.r2;
                 else endRn = t.Rng.c2;
                 if (startRn < t.RecNum && t.RecNum >2) endRn = endRn - 1;//还原的实际需求：表头有5行，数据在7行第2行，第一行的公式要修改
 
                 XmlElement tabNd = moTsNode.SelectSingleNode("t[@i='" + t.TabId + "']") as XmlElement;
-                ExpandForm((style == CESEnum_TabStyle.StyleHorizontal ? "r" : "c"), needExpandRn, endRn
+                ExpandForm((style == CESEnum_TabStyle.byRow ? "r" : "c"), needExpandRn, endRn
                     , tabNd, true, false, true);
             }
             else if(delBlankRows && needExpandRn<0)
             {
-                    string xy = style == CESEnum_TabStyle.StyleHorizontal ? "r" : "c";
+                    string xy = style == CESEnum_TabStyle.byRow ? "r" : "c";
                     int no = needExpandRn * -1;
                     int fldLineNo;
-                    if (t.Style == CESEnum_TabStyle.StyleHorizontal)
+                    if (t.Style == CESEnum_TabStyle.byRow)
                         fldLineNo = t.Fld(0).Rng.r2;
                     else
                         fldLineNo = t.Fld(0).Rng.c2;
@@ -445,7 +445,7 @@ namespace EsWeb.Utility.ESWebCore
                         rng = GetXlRngOnFld_(ref fld, style, rowCount, startRn, 0, 1);
                         int theRn = -1;
                         rng.GetRngInfo(ref x, ref y, ref x2, ref y2, ref sh);
-                        if (t.Style == CESEnum_TabStyle.StyleHorizontal)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             c = y;
                             for (j = x; j <= x2; j++)
@@ -613,7 +613,7 @@ namespace EsWeb.Utility.ESWebCore
             int rngSh = rng.sheetIdx - 1;
             List<List<cell>> sht = m_oXlBookData.cells[rngSh];
             rng.GetRngInfo(ref x1, ref y1, ref x2, ref y2, ref rngSh);
-            if (flag == CESEnum_TabStyle.StyleHorizontal)
+            if (flag == CESEnum_TabStyle.byRow)
             {
                 int rowSpanBorder = x1;
 
@@ -640,7 +640,7 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
             else
-                if (flag == CESEnum_TabStyle.StyleVertical)
+                if (flag == CESEnum_TabStyle.byCol)
                 {
                     int colSpanBorder = y1;
                     for (y = y1; y <= y2; )
@@ -686,7 +686,7 @@ namespace EsWeb.Utility.ESWebCore
                 xx = flds;
             }
             string orderby = "";
-            if (t.Style != CESEnum_TabStyle.StyleList)
+            if (t.Style != CESEnum_TabStyle.byRow)
             {
                 if (getRn) xx = "rn," + xx ;
                 orderby = "rn";
@@ -701,7 +701,7 @@ namespace EsWeb.Utility.ESWebCore
                 xx,
                 parm,
                 orderby);
-            if (getRn && t.Style == CESEnum_TabStyle.StyleList && !recs.eof)
+            if (getRn && t.Style == CESEnum_TabStyle.byRow && !recs.eof)
             {//list类型的表，min() max对象使用rn还是cn？！所以需要反向再求一次
                 string sql = "select min(cn) as c1,max(cn) as c2 from " + t.LocalName + " where kk=? ";
                 if (withmark) sql +=" and mark=? ";
@@ -732,14 +732,14 @@ namespace EsWeb.Utility.ESWebCore
             XlRng xt = new XlRng();
             int r1, rx;
             int c1, cx;
-            if (style == CESEnum_TabStyle.StyleHorizontal)
+            if (style == CESEnum_TabStyle.byRow)
             {
                 r1 = f.Rng.r1 + startRn - 1;
                 rx = r1 + RnNum - 1;
                 c1 = f.Rng.c1;
                 cx = f.Rng.c2;
             }
-            else if (style == CESEnum_TabStyle.StyleVertical)
+            else if (style == CESEnum_TabStyle.byCol)
             {
                 c1 = f.Rng.c1 + startRn - 1;
                 cx = c1 + RnNum - 1;

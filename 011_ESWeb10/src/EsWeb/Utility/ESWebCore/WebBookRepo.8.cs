@@ -80,7 +80,7 @@ namespace EsWeb.Utility.ESWebCore
             int nOldRowSpan = Util.IntVal(oCellTopLeft.rowSpan, 1);
             int nOldColSpan = Util.IntVal(oCellTopLeft.colSpan, 1);
 
-            if (flag == CESEnum_TabStyle.en_tabstyle_col)
+            if (flag == CESEnum_TabStyle.byCol)
             {
                 oCellTopLeft.rowSpan = "";
             }
@@ -97,14 +97,14 @@ namespace EsWeb.Utility.ESWebCore
             {
                 // The top-left cell is reported with span 0 on the axis being unmerged, and its
                 // other span is left out of the result.
-                PushMerge(ref mhResult, sh, r1, c1, eleVal, txt, "", flag == CESEnum_TabStyle.en_tabstyle_col ? 0 : -1, flag == CESEnum_TabStyle.en_tabstyle_row ? 0 : -1);
+                PushMerge(ref mhResult, sh, r1, c1, eleVal, txt, "", flag == CESEnum_TabStyle.byCol ? 0 : -1, flag == CESEnum_TabStyle.byRow ? 0 : -1);
             }
             // On the axis being unmerged, the loop starts at 1 because the top-left row (column
             // style) or column (row style) keeps its own cell. The other axis starts at 0 so that
             // every covered cell loses its span and merged marker.
-            for (i = flag == CESEnum_TabStyle.en_tabstyle_col ? 1 : 0; i < nOldRowSpan; i++)
+            for (i = flag == CESEnum_TabStyle.byCol ? 1 : 0; i < nOldRowSpan; i++)
             {
-                for (j = flag == CESEnum_TabStyle.en_tabstyle_row ? 1 : 0; j < nOldColSpan; j++)
+                for (j = flag == CESEnum_TabStyle.byRow ? 1 : 0; j < nOldColSpan; j++)
                 {
                     oCell = Util.GetCell(arrTab, r1 + i, c1 + j);
                     if (i != 0 || j != 0)
@@ -112,7 +112,7 @@ namespace EsWeb.Utility.ESWebCore
                         // Only the first cell of each newly separated row (column style) or column
                         // (row style) gets a copy of the top-left cell. That way each new piece
                         // keeps the value, text, style and css of the old merge.
-                        if ((j == 0 && flag == CESEnum_TabStyle.en_tabstyle_col) || (i == 0 && flag == CESEnum_TabStyle.en_tabstyle_row))
+                        if ((j == 0 && flag == CESEnum_TabStyle.byCol) || (i == 0 && flag == CESEnum_TabStyle.byRow))
                         {
                             EsWeb.Models.cell newCell = (EsWeb.Models.cell)CloneObject(oCellTopLeft, 1);
                             Util.SetCell(arrTab, r1 + i, c1 + j, newCell);
@@ -121,11 +121,11 @@ namespace EsWeb.Utility.ESWebCore
                                 // Each new piece keeps the old span on the axis that is not being
                                 // unmerged. For example, undoing a 3x2 column-style merge leaves
                                 // rows r1+1 and r1+2 each with colSpan 2.
-                                PushMerge(ref mhResult, sh, r1 + i, c1 + j, eleVal, txt, s, flag == CESEnum_TabStyle.en_tabstyle_row ? nOldRowSpan : -1, flag == CESEnum_TabStyle.en_tabstyle_col ? nOldColSpan : -1, thecss);
+                                PushMerge(ref mhResult, sh, r1 + i, c1 + j, eleVal, txt, s, flag == CESEnum_TabStyle.byRow ? nOldRowSpan : -1, flag == CESEnum_TabStyle.byCol ? nOldColSpan : -1, thecss);
                             }
                         }
                     }
-                    if (flag == CESEnum_TabStyle.en_tabstyle_col)
+                    if (flag == CESEnum_TabStyle.byCol)
                     {
                         oCell.rowSpan = "";
                         oCell.mergedR = "";
@@ -143,7 +143,7 @@ namespace EsWeb.Utility.ESWebCore
         {
             // For these login types no merging is done at all, and the sheet cells are left
             // untouched.
-            if (m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_cir || m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_chk || m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_workflow || m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_collab || m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_jLink || m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_digabs || m_conn.loginInfo.loginType == CESEnum_LoginType.en_logintype_syslog)
+            if (m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb || m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow)
             {
                 return;
             }
@@ -162,7 +162,7 @@ namespace EsWeb.Utility.ESWebCore
                 xlRngMerge.GetRngInfo(ref r1m, ref c1m, ref r2m, ref c2m, ref shIndex);
             }
 
-            if (flag == CESEnum_TabStyle.en_tabstyle_col)
+            if (flag == CESEnum_TabStyle.byCol)
             {
                 oldVal = "";
                 oldValMergeIn = "";
@@ -219,7 +219,7 @@ namespace EsWeb.Utility.ESWebCore
                     setMergeCell(shIndex, r1, c1, iOldIndex, c2);
                 }
             }
-            else if (flag == CESEnum_TabStyle.en_tabstyle_row)
+            else if (flag == CESEnum_TabStyle.byRow)
             {
                 oldVal = "";
                 oldValMergeIn = "";
@@ -282,7 +282,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 if (Rs.eof) return;
                 //返回数据中按竖排模式
-                if (t.Style != CESEnum_TabStyle.en_tabstyle_head)
+                if (t.Style != CESEnum_TabStyle.simple)
                 {
                     // rowOpt is the first field index that holds data. Head style carries two
                     // position fields, the row and the column, ahead of the data, and other styles
@@ -311,7 +311,7 @@ namespace EsWeb.Utility.ESWebCore
                 // gaps. For example, positions 3 to 7 give 5.
                 rngCount = Convert.ToInt32(arrData.GetValue(0, rowsCount - 1)) - Convert.ToInt32(arrData.GetValue(0, 0)) + 1;
 
-                if (flag == CESEnum_TabStyle.en_tabstyle_head)
+                if (flag == CESEnum_TabStyle.simple)
                 {
                     startRngCol = colStart;
                     // Head style spans the columns from colStart to colCount, inclusive.
@@ -365,7 +365,7 @@ namespace EsWeb.Utility.ESWebCore
                     {
                         object oEle = arrData.GetValue(startR, j);
                         string eleVal = oEle == null ? string.Empty : oEle.ToString();
-                        if (flag == CESEnum_TabStyle.en_tabstyle_col)
+                        if (flag == CESEnum_TabStyle.byCol)
                         {
                             // The record position is 1-based from the field's top cell. For
                             // example, position 1 with the field at row 10 writes row 10, and
@@ -373,7 +373,7 @@ namespace EsWeb.Utility.ESWebCore
                             r1 = Convert.ToInt32(arrData.GetValue(0, j)) + f.Rng.r1 - 1;
                             c1 = f.Rng.c1;
                         }
-                        else if (flag == CESEnum_TabStyle.en_tabstyle_row)
+                        else if (flag == CESEnum_TabStyle.byRow)
                         {
                             r1 = f.Rng.r1;
                             c1 = Convert.ToInt32(arrData.GetValue(0, j)) + f.Rng.c1 - 1;
@@ -594,15 +594,15 @@ namespace EsWeb.Utility.ESWebCore
                     // The measured area depends on the table style. Single style uses the whole
                     // range, column style uses its first row, row style uses its first column, and
                     // any other style uses only the top-left cell.
-                    if (f.Parent.Style == CESEnum_TabStyle.en_tabstyle_single)
+                    if (f.Parent.Style == CESEnum_TabStyle.simple)
                     {
                         s = GetCellSize(f.sheetId, f.Rng.r1, f.Rng.c1, f.Rng.r2, f.Rng.c2);
                     }
-                    else if (f.Parent.Style == CESEnum_TabStyle.en_tabstyle_col)
+                    else if (f.Parent.Style == CESEnum_TabStyle.byCol)
                     {
                         s = GetCellSize(f.sheetId, f.Rng.r1, f.Rng.c1, f.Rng.r1, f.Rng.c2);
                     }
-                    else if (f.Parent.Style == CESEnum_TabStyle.en_tabstyle_row)
+                    else if (f.Parent.Style == CESEnum_TabStyle.byRow)
                     {
                         s = GetCellSize(f.sheetId, f.Rng.r1, f.Rng.c1, f.Rng.r2, f.Rng.c1);
                     }
@@ -782,11 +782,11 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     bs = m_hBarcodeTabs["T" + t.TabId];
                 }
-                if (t.Style == CESEnum_TabStyle.en_tabstyle_single)
+                if (t.Style == CESEnum_TabStyle.simple)
                 {
                     showData_1_(t, CallOnOpenCase, "", "", "", false, false, false, false);
                 }
-                else if (t.Style != CESEnum_TabStyle.en_tabstyle_head)
+                else if (t.Style != CESEnum_TabStyle.simple)
                 {
                     showData_n_(t, CallOnOpenCase, "", "", 1, "", "", false, false, false, false);
                 }

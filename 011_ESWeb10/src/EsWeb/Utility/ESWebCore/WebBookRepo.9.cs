@@ -370,11 +370,11 @@ namespace EsWeb.Utility.ESWebCore
 
         private CLDBCommon.ESDataTypes dbType_(CESEnum_BaseType bt)
         {
-            if (bt == CESEnum_BaseType.Number)
+            if (bt == CESEnum_BaseType.esBaseTypeNum)
             {
                 return CLDBCommon.ESDataTypes.Double;
             }
-            if (bt == CESEnum_BaseType.Date)
+            if (bt == CESEnum_BaseType.esBaseTypeDate)
             {
                 return CLDBCommon.ESDataTypes.Date;
             }
@@ -544,14 +544,14 @@ namespace EsWeb.Utility.ESWebCore
                 // The offset inside the field depends on table style. Cell uses both offsets.
                 // TopToBottom uses the row offset. LeftToRight uses the column offset as the
                 // record step. Any other style reads offset 0.
-                if (oldFld.Parent.Style == CESEnum_TabStyle.Cell)
+                if (oldFld.Parent.Style == CESEnum_TabStyle.simple)
                 {
                     rStep = r - oldFld.Rng.r1;
                     cStep = c - oldFld.Rng.c1;
                 }
-                else if (oldFld.Parent.Style != CESEnum_TabStyle.LeftToRight)
+                else if (oldFld.Parent.Style != CESEnum_TabStyle.byCol)
                 {
-                    if (oldFld.Parent.Style == CESEnum_TabStyle.TopToBottom)
+                    if (oldFld.Parent.Style == CESEnum_TabStyle.byRow)
                     {
                         rStep = r - oldFld.Rng.r1;
                     }

@@ -478,7 +478,7 @@ namespace EsWeb.Utility.ESWebCore
                         updInfoList.Add(new tUpdInfo()
                         {
                             Rng = rng,
-                            Bt = CESEnum_BaseType.Bitmap_type,
+                            Bt = CESEnum_BaseType.esBaseTypePic,
                             Val = val,
                             fId = fId,
                             Lock = thisBook.LockSyncData ? true : Util.GetCell(m_oXlBookData.cells, rng.sheetIdx, rng.r1, rng.c1).s == "-1"
@@ -524,7 +524,7 @@ namespace EsWeb.Utility.ESWebCore
                         updInfoList.Add(new tUpdInfo()
                         {
                             Rng = rng,
-                            Bt = CESEnum_BaseType.Link_type,
+                            Bt = CESEnum_BaseType.esBaseTypeLink,
                             Val = val,
                             fId = fId,
                             Lock = thisBook.LockSyncData ? true : Util.GetCell(m_oXlBookData.cells, rng.sheetIdx, rng.r1, rng.c1).s == "-1"
@@ -568,7 +568,7 @@ namespace EsWeb.Utility.ESWebCore
                         return false;
                     }
                     // Temporary saving is allowed for every task kind except collect tasks.
-                    if (task.Flag != CESEnum_wftaskCoManner.Collect)
+                    if (task.Flag != CESEnum_wftaskCoManner.MultiFill)
                     {
                         thisBook.CanSaveTempWi = true;
                     }
@@ -642,7 +642,7 @@ namespace EsWeb.Utility.ESWebCore
             cOpenResult result = new cOpenResult();
             // Users logging in from outside are not shown the view and get the WPS path unless the
             // book is opened for export.
-            bool rightvisible = m_conn.loginInfo.loginType != CESEnum_LoginType.Outside;
+            bool rightvisible = m_conn.loginInfo.loginType != CESEnum_LoginType.logESWeb;
             cESM esMgr_local;
             if (esm == null)
             {
@@ -670,7 +670,7 @@ namespace EsWeb.Utility.ESWebCore
                 IsLink = isLink,
                 IsNew = false,
                 Visible = rightvisible,
-                isWps = m_conn.loginInfo.loginType == CESEnum_LoginType.Outside ? (!forExport) : false,
+                isWps = m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb ? (!forExport) : false,
                 
                 
             };

@@ -60,9 +60,9 @@ namespace EsWeb.Utility.ESWebCore
             // Horizontal tables always use index 0. Line-style tables use the column offset from
             // the field's first column, and all others use the row offset. A group table also gets
             // a column offset in ind2.
-            int ind = (fld.Parent.Style == CESEnum_TabStyle.bsHorz) ?
-                0 : ((fld.Parent.Style == CESEnum_TabStyle.bsHorzLine) ? (c - fld.Rng.c1) : (r - fld.Rng.r1));
-            int ind2 = fld.Parent.Style != CESEnum_TabStyle.bsGroup ? 0 : c - fld.Rng.c1;
+            int ind = (fld.Parent.Style == CESEnum_TabStyle.byRow) ?
+                0 : ((fld.Parent.Style == CESEnum_TabStyle.byRow) ? (c - fld.Rng.c1) : (r - fld.Rng.r1));
+            int ind2 = fld.Parent.Style != CESEnum_TabStyle.byRow ? 0 : c - fld.Rng.c1;
             return GetFld(fld, ind, ind2);
         }
         public string GetFldVal(XlField fld, int ind = 0, int ind2 = 0)
@@ -73,9 +73,9 @@ namespace EsWeb.Utility.ESWebCore
         }
         public string GetFldValByRC(XlField fld, int r = 0, int c = 0)
         {
-            int ind = (fld.Parent.Style == CESEnum_TabStyle.bsHorz) ?
-                0 : ((fld.Parent.Style == CESEnum_TabStyle.bsHorzLine) ? (c - fld.Rng.c1) : (r - fld.Rng.r1));
-            int ind2 = fld.Parent.Style != CESEnum_TabStyle.bsGroup ? 0 : c - fld.Rng.c1;
+            int ind = (fld.Parent.Style == CESEnum_TabStyle.byRow) ?
+                0 : ((fld.Parent.Style == CESEnum_TabStyle.byRow) ? (c - fld.Rng.c1) : (r - fld.Rng.r1));
+            int ind2 = fld.Parent.Style != CESEnum_TabStyle.byRow ? 0 : c - fld.Rng.c1;
             return GetFldVal(fld, ind, ind2);
         }
         /// <summary>
@@ -147,16 +147,16 @@ namespace EsWeb.Utility.ESWebCore
         {
             _ExpandRowCol(tab, @base, num, insertBlankRow);
             List<XlTable> tabs2 = null;
-            if (tab.Style == CESEnum_TabStyle.bsVert)
+            if (tab.Style == CESEnum_TabStyle.byCol)
             {
                 // Only tables that start strictly before the base row and reach at least to it are
                 // included. For example, with base 5, a table on rows 3..8 is shifted and one on
                 // rows 5..8 is not.
-                tabs2 = tabs.Cast<XlTable>().Where(t => t.Style != CESEnum_TabStyle.bsHorz && t.Rng.r1 < @base && t.Rng.r2 >= @base && t.LocalName != tab.LocalName).ToList();
+                tabs2 = tabs.Cast<XlTable>().Where(t => t.Style != CESEnum_TabStyle.byRow && t.Rng.r1 < @base && t.Rng.r2 >= @base && t.LocalName != tab.LocalName).ToList();
             }
-            if (tab.Style == CESEnum_TabStyle.bsHorzLine)
+            if (tab.Style == CESEnum_TabStyle.byRow)
             {
-                tabs2 = tabs.Cast<XlTable>().Where(t => t.Style != CESEnum_TabStyle.bsHorz && t.Rng.c1 < @base && t.Rng.c2 >= @base && t.LocalName != tab.LocalName).ToList();
+                tabs2 = tabs.Cast<XlTable>().Where(t => t.Style != CESEnum_TabStyle.byRow && t.Rng.c1 < @base && t.Rng.c2 >= @base && t.LocalName != tab.LocalName).ToList();
             }
             if (tabs2 != null && tabs2.Count > 0)
             {
@@ -174,7 +174,7 @@ namespace EsWeb.Utility.ESWebCore
         /// </summary>
         public void _ExpandRowCol(XlTable tab, int @base, int num, bool insertBlankRow = true, CESEnum_TabStyle sty = default(CESEnum_TabStyle))
         {
-            if (tab.Style == CESEnum_TabStyle.bsGroup && sty == default(CESEnum_TabStyle))
+            if (tab.Style == CESEnum_TabStyle.byRow && sty == default(CESEnum_TabStyle))
                 return;
             if (sty == default(CESEnum_TabStyle))
             {
@@ -183,8 +183,8 @@ namespace EsWeb.Utility.ESWebCore
             // The base is converted to a table-relative index. For example, with base 12 and r1
             // 10, base0 is 2: new entries go in after index 2 at 3, 4 and so on, and removal
             // starts at index 2 itself.
-            int base0 = @base - (sty == CESEnum_TabStyle.bsVert ? tab.Rng.r1 : tab.Rng.c1);
-            if (tab.Style != CESEnum_TabStyle.bsGroup)
+            int base0 = @base - (sty == CESEnum_TabStyle.byCol ? tab.Rng.r1 : tab.Rng.c1);
+            if (tab.Style != CESEnum_TabStyle.byRow)
             {
                 foreach (XlField f in tab.Flds)
                 {
@@ -239,7 +239,7 @@ namespace EsWeb.Utility.ESWebCore
                         // In a group table, vertical insertion shifts ind (the row) and fills
                         // every column 0..maxCol. Otherwise ind2 (the column) is shifted and every
                         // row 0..maxRow is filled.
-                        if (sty == CESEnum_TabStyle.bsVert)
+                        if (sty == CESEnum_TabStyle.byCol)
                         {
                             // Max throws on an empty sequence, so this needs at least one existing
                             // value for the field.
@@ -287,7 +287,7 @@ namespace EsWeb.Utility.ESWebCore
                         int cnt = -num;
                         foreach (var fld in flds)
                         {
-                            if (sty == CESEnum_TabStyle.bsVert)
+                            if (sty == CESEnum_TabStyle.byCol)
                             {
                                 if (fld.ind >= base0 && fld.ind < base0 + cnt)
                                 {

@@ -22,7 +22,7 @@ namespace EsWeb.Utility.ESWebCore
                 esm.Connect(st, "", "");
                 esm.TerminateSession(st.loginInfo.sesId, mark);
                 DBHelper.RemoveDba(st);
-                Util.SendESMsg(st, CESEnum_IMesop.iLogout);
+                Util.SendESMsg(st, CESEnum_IMesop.esopLogout);
             }
             catch { }
             finally
@@ -109,7 +109,7 @@ namespace EsWeb.Utility.ESWebCore
 
         public static void AddLog(CESTypeConnState st, string funcName, string desc)
         {
-            ESLogItem item = new ESLogItem(funcName, desc, CESEnum_AppNo.anAccount, CESEnum_LogType.ltCommon, "");
+            ESLogItem item = new ESLogItem(funcName, desc, CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
             AddLog(st, item);
         }
         public static void AddLog(CESTypeConnState st, ESLogItem log)
@@ -133,7 +133,7 @@ namespace EsWeb.Utility.ESWebCore
                         return;
                     st.loginInfo.sesId = session.Id;
                     st.loginInfo.appNo = (int)CESEnum_AppId.aidEntrySys;
-                    st.loginInfo.loginType = CESEnum_LoginType.lpDefault;
+                    st.loginInfo.loginType = CESEnum_LoginType.logUnknow;
                     st.db = session.Db;
                     st.loginInfo.userId = session.UserId;
                     st.loginInfo.userName = session.UserName;

@@ -77,7 +77,7 @@ namespace EsWeb.Utility.ESWebCore
                 for (j = 0; j < tabCount; j++)
                 {
                     t = m_oTabs.Item(j);
-                    if (t.Style == CESEnum_TabStyle.SingleRecord)
+                    if (t.Style == CESEnum_TabStyle.simple)
                     {
                         if (!xl_2_localDb_1(t))
                         {
@@ -137,7 +137,7 @@ namespace EsWeb.Utility.ESWebCore
 
             // Only rtid is a parameter. The two base types are inlined as their integer enum
             // values.
-            sql = "select rtfid from es_v_rtfs where rtid=? and (basetype=" + (int)CESEnum_BaseType.GOLE + " or baseType=" + (int)CESEnum_BaseType.juan + " )";
+            sql = "select rtfid from es_v_rtfs where rtid=? and (basetype=" + (int)CESEnum_BaseType.esBaseTypePic + " or baseType=" + (int)CESEnum_BaseType.esBaseTypeString + " )";
             oPa.SetText(0, "rtid", Convert.ToString(thisBook.RtId), false, false);
             using (IESRecordset oRs = m_oDba.ExecQuery(sql, oPa))
             {
@@ -148,7 +148,7 @@ namespace EsWeb.Utility.ESWebCore
                     // dereferenced without a check.
                     f = m_oTabs.GetFld(rtfId);
                     t = f.Parent;
-                    tabName = f.BaseType == CESEnum_BaseType.GOLE ? "case_pic" : "case_link";
+                    tabName = f.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
 
                     // The column and table names come from LocalName values, so they are
                     // concatenated into the SQL. kk is bound twice: once for the outer delete and
@@ -294,7 +294,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 // oCols 内容 在过程中 被 添充
 
-                if (t.Style != CESEnum_TabStyle.TabularForm)
+                if (t.Style != CESEnum_TabStyle.simple)
                 {
                     xl_2_localDb_n(t, fldIds, ref oCols, ref recNum, hasMatchRng, rngLimit, ruleExecCon);
                 }
@@ -438,7 +438,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 // Numeric percent text is scaled, so "12.5%" becomes 0.125. If the rest is not
                 // numeric, the text stays with the % removed.
-                if ((bt == CESEnum_BaseType.shuzi) && v != null && v.ToString().EndsWith("%"))
+                if ((bt == CESEnum_BaseType.esBaseTypeNum) && v != null && v.ToString().EndsWith("%"))
                 {
                     v = v.ToString().Replace("%", "");
                     if (Util.IsNumeric(v.ToString()))
@@ -461,7 +461,7 @@ namespace EsWeb.Utility.ESWebCore
                 return;
             }
 
-            if (bt == CESEnum_BaseType.shuzi)
+            if (bt == CESEnum_BaseType.esBaseTypeNum)
             {
 
                 // Non-numeric text in a number field keeps bIsNull true, but v is left unchanged.
@@ -491,7 +491,7 @@ namespace EsWeb.Utility.ESWebCore
 
 
             }
-            else if (bt == CESEnum_BaseType.riqi)
+            else if (bt == CESEnum_BaseType.esBaseTypeDate)
             {
                 bool bIsDate = false;
                 // Blank or "0" is never taken as a date.
@@ -517,7 +517,7 @@ namespace EsWeb.Utility.ESWebCore
 
                     // 只有时间的值, 日期部分取 1899-12-30
                     if (bIsDate && (
-                        timeFmt == CESEnum_TimeFmt.onlyTime ||
+                        timeFmt == CESEnum_TimeFmt.pureTime ||
                         (timeFmt == CESEnum_TimeFmt.DateOrTime && Regex.IsMatch(v.ToString(), @"^\d+:\d+:\d+$"))))
                     {
                         v = "1899-12-30 " + string.Format("{0:HH:mm:ss}", dt);
@@ -595,13 +595,13 @@ namespace EsWeb.Utility.ESWebCore
                 str = dt.ToString("yyyy-MM-dd HH:mm:ss");
 
                 tm = "";
-                if (timeFmt == CESEnum_TimeFmt.onlyDate)
+                if (timeFmt == CESEnum_TimeFmt.pureDate)
                 {
                     // Date-only output: "yyyy-MM-dd 0:0:0".
                     str = dt.ToString("yyyy-MM-dd");
                     tm = "0:0:0";
                 }
-                if (timeFmt == CESEnum_TimeFmt.onlyTime)
+                if (timeFmt == CESEnum_TimeFmt.pureTime)
                 {
                     str = "1899-12-30";
                     tm = dt.ToString("HH:mm:ss");
@@ -711,7 +711,7 @@ namespace EsWeb.Utility.ESWebCore
                 // example, if the field starts at column 3 and the limit starts at 5, startCol is
                 // 2, and the first scanned record gets rn=3.
                 startCol =
-                    t.Style != CESEnum_TabStyle.vertical ? rng.c1 - F.Rng.c1 : rng.r1 - F.Rng.r1;
+                    t.Style != CESEnum_TabStyle.byCol ? rng.c1 - F.Rng.c1 : rng.r1 - F.Rng.r1;
             }
             else
             {
@@ -719,14 +719,14 @@ namespace EsWeb.Utility.ESWebCore
             }
 
             // r 循环参数
-            Rows = t.Style != CESEnum_TabStyle.vertical ? rng.c2 - rng.c1 + 1 : rng.r2 - rng.r1 + 1;
+            Rows = t.Style != CESEnum_TabStyle.byCol ? rng.c2 - rng.c1 + 1 : rng.r2 - rng.r1 + 1;
             int sheetId = t.SheetId - 1;
 
             List<List<EsWeb.Models.cell>> sht = m_oXlBookData.cells[sheetId];
             List<EsWeb.Models.cell> sht1 = null;
 
             // 竖栏式按行推进, 其它按列推进
-            pos = (t.Style != CESEnum_TabStyle.vertical ? rng.c1 : rng.r1) - 1;
+            pos = (t.Style != CESEnum_TabStyle.byCol ? rng.c1 : rng.r1) - 1;
             byRow = 0;
             byCol = 0;
             object[] vals = new object[fldNum];
@@ -739,7 +739,7 @@ namespace EsWeb.Utility.ESWebCore
                 // 1 判断本行是否空值了
                 isNullTmp = true;
                 pos = pos + 1;
-                if (t.Style == CESEnum_TabStyle.vertical)
+                if (t.Style == CESEnum_TabStyle.byCol)
                 {
                     sht1 = sht[pos - 1];
                     byRow = pos;
@@ -752,7 +752,7 @@ namespace EsWeb.Utility.ESWebCore
                 for (j = 0; j < fldNum; j++)
                 {
                     int.TryParse(eachFldBaseTypes[j], out eachFldBaseType);
-                    if (t.Style == CESEnum_TabStyle.vertical)
+                    if (t.Style == CESEnum_TabStyle.byCol)
                     {
                         int.TryParse(eachFldCols[j], out byCol);
                     }
@@ -768,7 +768,7 @@ namespace EsWeb.Utility.ESWebCore
                     double dbTest;
                     // A zero produced by a formula is treated as empty. This stops a computed 0
                     // from creating a record in an otherwise blank row.
-                    if (v != null && eachFldBaseType == (int)CESEnum_BaseType.shuzi &&
+                    if (v != null && eachFldBaseType == (int)CESEnum_BaseType.esBaseTypeNum &&
                         Util.IsNumeric(v.ToString()) && double.TryParse(v.ToString(), out dbTest) && dbTest == 0 && moCalculator.cellHasFormula(t.SheetId, byRow, byCol))
                     {
                         zIsZero = true;
@@ -880,11 +880,11 @@ namespace EsWeb.Utility.ESWebCore
         /// </summary>
         private ESDataTypes dbType_(CESEnum_BaseType bt)
         {
-            if (bt == CESEnum_BaseType.shuzi)
+            if (bt == CESEnum_BaseType.esBaseTypeNum)
             {
                 return ESDataTypes.ES_DOUBLE;
             }
-            else if (bt == CESEnum_BaseType.riqi)
+            else if (bt == CESEnum_BaseType.esBaseTypeDate)
             {
                 return ESDataTypes.ES_DATETIME;
             }
@@ -914,20 +914,20 @@ namespace EsWeb.Utility.ESWebCore
             // 下面是有数据范围的情况, 要对数据范围进行修正
 
             // ' 竖栏式时, 行范围被限制, 并且列要重新指定
-            if (tStyle == CESEnum_TabStyle.vertical)
+            if (tStyle == CESEnum_TabStyle.byCol)
             {
                 rng.r1 = Math.Max(rng.r1, rngLimit.r1);
                 rng.r2 = Math.Min(rng.r2, rngLimit.r2);
 
             }
             // ' 横栏式时, 列范围被限制, 并且行要重新指定
-            else if (tStyle == CESEnum_TabStyle.horizontal)
+            else if (tStyle == CESEnum_TabStyle.byRow)
             {
                 rng.c1 = Math.Max(rng.c1, rngLimit.c1);
                 rng.c2 = Math.Min(rng.c2, rngLimit.c2);
 
             }
-            else if (tStyle == CESEnum_TabStyle.TabularForm)
+            else if (tStyle == CESEnum_TabStyle.simple)
             {
                 rng.r1 = Math.Max(rng.r1, rngLimit.r1);
                 rng.r2 = Math.Min(rng.r2, rngLimit.r2);
@@ -1337,15 +1337,15 @@ namespace EsWeb.Utility.ESWebCore
             m_oRng0.SetRng(r1_, c1_, r2_, c2_, m_iSheetId);
             m_oRng.SetRng(r1_, c1_, r2_, c2_, m_iSheetId);
 
-            if (m_iStyle == CESEnum_TabStyle.SingleRecord)
+            if (m_iStyle == CESEnum_TabStyle.simple)
             {
                 m_iRecNum0 = 1;
             }
-            else if (m_iStyle == CESEnum_TabStyle.vertical)
+            else if (m_iStyle == CESEnum_TabStyle.byCol)
             {
                 m_iRecNum0 = r2_ - r1_ + 1;
             }
-            else if (m_iStyle == CESEnum_TabStyle.horizontal)
+            else if (m_iStyle == CESEnum_TabStyle.byRow)
             {
                 m_iRecNum0 = c2_ - c1_ + 1;
             }

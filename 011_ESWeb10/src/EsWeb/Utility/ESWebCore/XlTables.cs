@@ -134,7 +134,7 @@ namespace EsWeb.Utility.ESWebCore
             bool flag2 = false;
             foreach (XlTable table in this.m_oSet)
             {
-                if (((table.Style == CESEnum_TabStyle.erts_ColumnStack) && (flag == "r")) || ((table.Style == CESEnum_TabStyle.erts_RowStack) && (flag == "c")))
+                if (((table.Style == CESEnum_TabStyle.byCol) && (flag == "r")) || ((table.Style == CESEnum_TabStyle.byRow) && (flag == "c")))
                 {
                     for (int i = 0; i < table.FieldNum; i++)
                     {

@@ -296,7 +296,7 @@ namespace EsWeb.Utility.ESWebCore
                     // the local layout is skipped.
                     var t = rts["T" + id];
                     if (t == null) continue;
-                    if (t.Style == CESEnum_TabStyle.cesTabStyleData)
+                    if (t.Style == CESEnum_TabStyle.byRow)
                     {
                         // An empty first child ends the whole import, not just this table: the
                         // remaining tables are skipped and the transaction is neither committed
@@ -306,7 +306,7 @@ namespace EsWeb.Utility.ESWebCore
                         RcXml2LocalDB_1(conn, t, (XmlElement)node.FirstChild, kk, onSaveByXl, attrs);
                     }
                     //交叉表xml数据存储到本地
-                    else if (t.Style == CESEnum_TabStyle.cesTabStyleCross)
+                    else if (t.Style == CESEnum_TabStyle.cross)
                     {
                         // Cross tables go to three stores, T<id>_1 (rows of the header at the
                         // first y), T<id>_2 (rows of the header at the first x) and T<id>_0
@@ -791,7 +791,7 @@ namespace EsWeb.Utility.ESWebCore
 
             if (bIsNull)
             {
-                if (bt == CESEnum_BaseType.dtInteger)
+                if (bt == CESEnum_BaseType.esBaseTypeNum)
                 {
                     if (VBFuncs.IsNumeric(v) && v != "0")
                     {
@@ -828,12 +828,12 @@ namespace EsWeb.Utility.ESWebCore
 
         private static Dictionary<CESEnum_BaseType, ESDataTypes> dataTypeDic = new Dictionary<CESEnum_BaseType, ESDataTypes>()
         {
-            { CESEnum_BaseType.dtInteger , ESDataTypes.dtInteger},
-            { CESEnum_BaseType.dtDateTime , ESDataTypes.dtDateTime },
-            { CESEnum_BaseType.dtBoolean, ESDataTypes.dtString },
-            { CESEnum_BaseType.dtMemo, ESDataTypes.dtString },
-            { CESEnum_BaseType.dtNumeric, ESDataTypes.dtString },
-            { CESEnum_BaseType.dtString, ESDataTypes.dtString },
+            { CESEnum_BaseType.esBaseTypeNum , ESDataTypes.dtInteger},
+            { CESEnum_BaseType.esBaseTypeDate , ESDataTypes.dtDateTime },
+            { CESEnum_BaseType.esBaseTypeNum, ESDataTypes.dtString },
+            { CESEnum_BaseType.esBaseTypeNText, ESDataTypes.dtString },
+            { CESEnum_BaseType.esBaseTypeNum, ESDataTypes.dtString },
+            { CESEnum_BaseType.esBaseTypeString, ESDataTypes.dtString },
         };
     }
 }

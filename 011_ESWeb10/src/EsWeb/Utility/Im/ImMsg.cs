@@ -18,13 +18,13 @@ namespace EsWeb.Utility.Im
         {
             if (String.IsNullOrEmpty(wiIds))
                 return;
-            cMsgInfo msg = CreateImMsg(st, CESEnum_IMesop.sopWiNtf, wiIds);
+            cMsgInfo msg = CreateImMsg(st, CESEnum_IMesop.esopImMsg, wiIds);
             SendMsg(st, msg);
         }
 
         public static String CreateWiImMsg(CESTypeConnState st, string wiIds)
         {
-            return CreateImMsg(st, CESEnum_IMesop.sopWiNtf, wiIds).ToXml();
+            return CreateImMsg(st, CESEnum_IMesop.esopImMsg, wiIds).ToXml();
         }
 
         /// <summary>
@@ -34,7 +34,7 @@ namespace EsWeb.Utility.Im
         {
             cMsgInfo msg = new cMsgInfo();
             msg.Tag = "message";
-            msg.MsgType = CESEnum_IMmsgType.IMmTcpCtl;
+            msg.MsgType = CESEnum_IMmsgType.msgEsop;
             msg.FromJid = conJid(st.loginInfo.userId, st.server, st.db, st.loginInfo.sesId);
             msg.FromDisp = st.loginInfo.userName;
 
@@ -72,7 +72,7 @@ namespace EsWeb.Utility.Im
         {
             if (!string.IsNullOrEmpty(sesIds))
             {
-                cMsgInfo msg = CreateImMsg(st, CESEnum_IMesop.sopSessionStop, "", sesIds);
+                cMsgInfo msg = CreateImMsg(st, CESEnum_IMesop.esopSesTerminate, "", sesIds);
                 SendMsg(st, msg);
             }
         }

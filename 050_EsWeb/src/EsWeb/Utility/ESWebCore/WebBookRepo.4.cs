@@ -302,20 +302,20 @@ namespace EsWeb.Utility.ESWebCore
                         {
                             // A picture or file value is recorded before oldVal is blanked, so its
                             // stored row can be deleted below.
-                            if (clearVal && !string.IsNullOrEmpty(oldVal)) { ret = true; if (t == CESEnum_BaseType.Pic || t == CESEnum_BaseType.FilePath) mediaLst.Add(new Tuple<string, int, int>(oldVal, rr, cc)); oldVal = ""; if (!string.IsNullOrEmpty(xlCell.src)) xlCell.src = null; }
+                            if (clearVal && !string.IsNullOrEmpty(oldVal)) { ret = true; if (t == CESEnum_BaseType.esBaseTypePic || t == CESEnum_BaseType.FilePath) mediaLst.Add(new Tuple<string, int, int>(oldVal, rr, cc)); oldVal = ""; if (!string.IsNullOrEmpty(xlCell.src)) xlCell.src = null; }
                             ProcOneCell_(ref ret, xlCell, oldVal, f, false, iSheet, rr, cc, false, false, "", 0, unlockRng, clearDD);
                         }
                     }
                 }
             }
             //多媒体要删除清空的值
-            if (t == CESEnum_BaseType.Pic || t == CESEnum_BaseType.FilePath)
+            if (t == CESEnum_BaseType.esBaseTypePic || t == CESEnum_BaseType.FilePath)
             {
                 if (mediaLst.Count > 0)
                 {
                     // Stored media rows are matched on book kk, the old value, and the row and
                     // column of the cell.
-                    string tabName = t == CESEnum_BaseType.Pic ? "case_pic" : "case_link";
+                    string tabName = t == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
                     cESParams ap = new cESParams();
                     foreach (Tuple<string, int, int> tuple in mediaLst)
                     {
@@ -697,7 +697,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 Id = r.RuleId,
                 Name = r.RuleName,
-                Sec = r.IntervalUnit == CESEnum_TimeUnit.Min ? r.HInterval * 60 : r.HInterval,
+                Sec = r.IntervalUnit == CESEnum_TimeUnit.tuMinute ? r.HInterval * 60 : r.HInterval,
                 HasStopCond = string.IsNullOrEmpty(r.StopCondText) ? false : true,
                 CanStart = string.IsNullOrEmpty(r.StartCondText) || ExecStartCond(r.RuleId)
             });

@@ -667,9 +667,9 @@ namespace EsWeb.Utility.ESWebCore
 #if false // copy: the built one stands in 011_ESWeb10
         private CLDBCommon.ESDataTypes dbType_(CESEnum_BaseType bt)
         {
-            if (bt == CESEnum_BaseType.Date)
+            if (bt == CESEnum_BaseType.esBaseTypeDate)
                 return ESDataTypes.DTDate;
-            else if (bt == CESEnum_BaseType.Numeric)
+            else if (bt == CESEnum_BaseType.esBaseTypeNum)
                 return ESDataTypes.DTNumeric;
             else
                 return ESDataTypes.DTText;

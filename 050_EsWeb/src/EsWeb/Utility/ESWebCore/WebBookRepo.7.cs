@@ -52,9 +52,9 @@ namespace EsWeb.Utility.ESWebCore
         {
             if (!thisBook.Visible) return;
 
-            if (mbfunc.WaterMarkingUseType != CESEnum_WaterMarkingUseType.wmutTemplate) return;
+            if (mbfunc.WaterMarkingUseType != CESEnum_WaterMarkingUseType.system) return;
             if (mbfunc.ESWaterMarking == null) return;
-            if (mbfunc.ESWaterMarking.UseFor != CESEnum_WaterMarkingUseFor.wmuBrowsePreProcess) return;
+            if (mbfunc.ESWaterMarking.UseFor != CESEnum_WaterMarkingUseFor.App) return;
 
             // Only watermarks whose use range includes "2" mark cells.
             if (mbfunc.WaterMarkingUseRange.IndexOf("2") < 0) return; //未指定范围
@@ -191,13 +191,13 @@ namespace EsWeb.Utility.ESWebCore
                 xData = ndFd.ParentNode;
                 switch ((CESEnum_TabStyle)Util.GetAttributeInt(xData, "s", 0))
                 {
-                    case CESEnum_TabStyle.tstLinear:
+                    case CESEnum_TabStyle.byRow:
                         r2 = Util.GetAttributeInt(ndFd, "r2", 0);
                         break;
-                    case CESEnum_TabStyle.tstCrosswise:
+                    case CESEnum_TabStyle.cross:
                         c2 = Util.GetAttributeInt(ndFd, "c2", 0);
                         break;
-                    case CESEnum_TabStyle.tstTable:
+                    case CESEnum_TabStyle.byRow:
                         switch (Util.GetAttributeInt(ndFd, "hm", 0))//根据填入数据的方式判断取值.统一：行-r1,列-c1.
                         {
                             case 0:
@@ -212,7 +212,7 @@ namespace EsWeb.Utility.ESWebCore
                                 break;
                         }
                         break;
-                    case CESEnum_TabStyle.tstSingle:
+                    case CESEnum_TabStyle.simple:
                         break;
                 }
                 for (r = r1; r <= r2; r++)
@@ -417,7 +417,7 @@ namespace EsWeb.Utility.ESWebCore
                             }
                         }
                     }
-                    if (xt.Style != CESEnum_TabStyle.tstSingle)  //若为单一值，不显示检查非空时的rn,值.
+                    if (xt.Style != CESEnum_TabStyle.simple)  //若为单一值，不显示检查非空时的rn,值.
                     {
                         if (!ValidNotNull_n(ref xt, ref xf, ref pp, ref errSpec, rnrng, cnrng))
                         {
@@ -428,7 +428,7 @@ namespace EsWeb.Utility.ESWebCore
                             }
                         }
                     }
-                    else if (xt.Style == CESEnum_TabStyle.tstSingle)
+                    else if (xt.Style == CESEnum_TabStyle.simple)
                     {
                         if (!ValidNotNull_1(ref xt, ref xf, ref pp, ref errSpec))
                         {
@@ -480,7 +480,7 @@ namespace EsWeb.Utility.ESWebCore
             string sql = "";
             cESParams Params = new cESParams();
             Params.SetText(0, "kk", thisBook.kk, false, false, null);
-            if (t.Style != CESEnum_TabStyle.tstTable)
+            if (t.Style != CESEnum_TabStyle.byRow)
             {
                 sql = "select rn from " + t.LocalName + " where kk=@kk and ";
                 if (rnrng != "*")
@@ -522,20 +522,20 @@ namespace EsWeb.Utility.ESWebCore
                 // A picture or attachment column can be empty while its content sits in case_pic
                 // or case_link. The query is therefore rerun, and only rows with no non-empty
                 // linked entry are reported.
-                if (fld.BaseType == CESEnum_BaseType.ftPic || fld.BaseType == CESEnum_BaseType.ftAnnex)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                 {
                     // The first recordset is disposed here because rset is reassigned; the using
                     // block below disposes whichever one is current.
                     rset.Dispose();
-                    string rc = t.Style != CESEnum_TabStyle.tstTable ? "rn" : "rn,cn";
-                    string tab_name = fld.BaseType == CESEnum_BaseType.ftPic ? "case_pic" : "case_link";
-                    string wnot =fld.BaseType == CESEnum_BaseType.ftPic ? "(path<>'' or fromNo<>'')" : "(path<>'' or fromNo<>'' or no<>'')";
+                    string rc = t.Style != CESEnum_TabStyle.byRow ? "rn" : "rn,cn";
+                    string tab_name = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
+                    string wnot =fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "(path<>'' or fromNo<>'')" : "(path<>'' or fromNo<>'' or no<>'')";
                     // A linked entry stores its sheet row, so rn is shifted by the field's top
                     // row. For example, with r1 = 5, rn 3 matches r = 7. In crosswise style the
                     // shift is taken from c1 instead.
                     int offsetR = fld.Rng.r1 - 1;
                     int offsetC = fld.Rng.c1 - 1;
-                    if (t.Style == CESEnum_TabStyle.tstCrosswise)
+                    if (t.Style == CESEnum_TabStyle.cross)
                     {
                         offsetR = fld.Rng.c1 - 1;
                     }
@@ -545,7 +545,7 @@ namespace EsWeb.Utility.ESWebCore
                         sql += " and rn in (" + rnrng + ") ";
                     }
                     sql += " and not exists (select 1 from " + tab_name + " where kk=" + t.LocalName + ".kk and " + wnot + " and r=" + t.LocalName + ".rn + " + offsetR;
-                    if (t.Style == CESEnum_TabStyle.tstTable)
+                    if (t.Style == CESEnum_TabStyle.byRow)
                     {
                         sql += " and c=" + t.LocalName + ".cn + " + offsetC;
                     }
@@ -574,15 +574,15 @@ namespace EsWeb.Utility.ESWebCore
                         // field's top-left cell. Linear style moves down the rows, crosswise moves
                         // across the columns, and table style moves in both directions.
                         m = Convert.ToInt32(rset.get_fields(0, 1)) - 1;
-                        if (t.Style == CESEnum_TabStyle.tstTable)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             k = Convert.ToInt32(rset.get_fields(1, 1)) - 1;
                         }
-                        if (t.Style == CESEnum_TabStyle.tstLinear)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             r = fld.Rng.r1 + m;
                         }
-                        else if (t.Style == CESEnum_TabStyle.tstCrosswise)
+                        else if (t.Style == CESEnum_TabStyle.cross)
                         {
                             c = fld.Rng.c1 + m;
                         }
@@ -638,11 +638,11 @@ namespace EsWeb.Utility.ESWebCore
             }
             if (bNotNull)
             {
-                if (fld.BaseType == CESEnum_BaseType.ftPic || fld.BaseType == CESEnum_BaseType.ftAnnex)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                 {
-                    string caseTable = fld.BaseType == CESEnum_BaseType.ftPic ? "case_pic" : "case_link";
+                    string caseTable = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
                     sql = "select count(*) from " + caseTable + " where kk=@kk and rtfId=" + fld.fldId;
-                    if (fld.BaseType == CESEnum_BaseType.ftPic)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                         sql += " and (path<>'' or fromNo<>'') " ;
                     else
                         sql += " and (path<>'' or fromNo<>'' or no<>'') ";
@@ -743,7 +743,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     XlTable xt = xf.Parent;
                     // Single-value tables are left out of the list of table names passed on.
-                    if(xt.Style!=CESEnum_TabStyle.tstSingle)
+                    if(xt.Style!=CESEnum_TabStyle.simple)
                     {
                         Pubfunc.f_appItemToList(xt.LocalName, ref nm, ",", false);
                     }  

@@ -160,7 +160,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 string val = "";
                 int hh = bdFld.sheetId - 1;
-                int rr = bdFld.Parent.Style == CESEnum_TabStyle.Horizontal ? r : bdFld.Rng.r1;
+                int rr = bdFld.Parent.Style == CESEnum_TabStyle.byRow ? r : bdFld.Rng.r1;
                 int cc = bdFld.Parent.Style == CESEnum_TabStyle.Free ? c : bdFld.Rng.c1;
                 bool changed = false;
 
@@ -244,11 +244,11 @@ namespace EsWeb.Utility.ESWebCore
             #region Trigger rules Apply
             if (lstProbFids.Count > 0) //由于在胶卷处拍照后马上执行规则后，在图片域相关的规则会获取不到图片值（下面按2.0移动端的处理，增加了这段代码）
             {
-                bool needOldRng = fld.Parent.Style != CESEnum_TabStyle.Vertical;
+                bool needOldRng = fld.Parent.Style != CESEnum_TabStyle.byCol;
                 XlRng oldRngChanged = needOldRng ? new XlRng() : null; //变化前的值rng（横/自由表按横行/竖行进行横/纵向查找-可根据此rng赋上“值前”值；竖表中按行进行横向查找-不需要用到）
                 if (oldRngChanged != null)
                 {
-                    if (fld.Parent.Style == CESEnum_TabStyle.Horizontal)
+                    if (fld.Parent.Style == CESEnum_TabStyle.byRow)
                         oldRngChanged.SetRng(fld.Rng.r1, fld.Parent.Rng.c1, fld.Rng.r2, fld.Parent.Rng.c2, fld.Parent.SheetId);
                     if (fld.Parent.Style == CESEnum_TabStyle.Free)
                         oldRngChanged.SetRng(fld.Parent.Rng.r1, fld.Rng.c1, fld.Parent.Rng.r2, fld.Rng.c2, fld.Parent.SheetId);
@@ -354,7 +354,7 @@ namespace EsWeb.Utility.ESWebCore
             string condSql = fld.OpCondSpecLinkRt;
 
             XlRng oldRngChanged = null;
-            if (tab.Style != CESEnum_TabStyle.Vertical)
+            if (tab.Style != CESEnum_TabStyle.byCol)
             {
                 oldRngChanged = new XlRng();
                 oldRngChanged.SetRng(r, c, r, c, tab.SheetId);
@@ -369,7 +369,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 Rules rules = new Rules(this, m_conn);
                 string varStr = oRuleAgent.getRepVar(condSql);
-                rules.Rule_GetRepVar( varStr, fld.RttId, tab.Style != CESEnum_TabStyle.Vertical, oldRngChanged);
+                rules.Rule_GetRepVar( varStr, fld.RttId, tab.Style != CESEnum_TabStyle.byCol, oldRngChanged);
             }
 
 
@@ -566,12 +566,12 @@ namespace EsWeb.Utility.ESWebCore
             if (xnFld == null)
                 return string.Empty;
 
-            if (style == CESEnum_TabStyle.Vertical) 
+            if (style == CESEnum_TabStyle.byCol) 
             {
                 rr = Util.GetAttributeInt(xnFld, "r1", 0);
                 cc = Util.GetAttributeInt(xnFld, "c1", 0);
             }
-            else if (style == CESEnum_TabStyle.Horizontal)
+            else if (style == CESEnum_TabStyle.byRow)
             {
                 cc = Util.GetAttributeInt(xnFld, "c1", 0);
             }
@@ -668,7 +668,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     dicTabFlds.Add(tabName, fBind.LocalName);
 
-                    if (tabBind.Style != CESEnum_TabStyle.Vertical)
+                    if (tabBind.Style != CESEnum_TabStyle.byCol)
                     {
                         localDba.DeleteTable(tabName, condParams);
 
@@ -679,7 +679,7 @@ namespace EsWeb.Utility.ESWebCore
                         cESParams newParamsExpCol = new cESParams();
                         newParamsExpCol.SetText(0, "kk", thisBook.kk);
                         newParamsExpCol.SetInt(1, "mark", 1);
-                        if (tabBind.Style == CESEnum_TabStyle.Horizontal)
+                        if (tabBind.Style == CESEnum_TabStyle.byRow)
                         {
                             newParams.SetInt(2, "rn", r - tabBind.Rng.r1 + 1);
                             localDba.InsertTable(tabName, newParams);
@@ -769,7 +769,7 @@ namespace EsWeb.Utility.ESWebCore
                 XlField fBind = m_oTabs.GetFld(fId);
                 XlTable tabBind = fBind.Parent;
 
-                if (IdCardArr[i] == "" && fBind.BaseType == CESEnum_BaseType.Double) //数字型
+                if (IdCardArr[i] == "" && fBind.BaseType == CESEnum_BaseType.esBaseTypeNum) //数字型
                 {
                     continue;
                 }
@@ -780,11 +780,11 @@ namespace EsWeb.Utility.ESWebCore
                 moBaseBook.xl_getV(ref val, fBind.BaseType, ref changed, true);
 
                 //将图片名存在原照片所在表格下的一个栏位中
-                if (i == 10 && fBind.BaseType == CESEnum_BaseType.Image)
+                if (i == 10 && fBind.BaseType == CESEnum_BaseType.esBaseTypePic)
                 {
                     int rr = fBind.Rng.r1;
                     int cc = fBind.Rng.c1;
-                    if (tabBind.Style == CESEnum_TabStyle.Horizontal)
+                    if (tabBind.Style == CESEnum_TabStyle.byRow)
                     {
                         rr = r;
                     }
@@ -808,7 +808,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     dicTabFlds.Add(tabName, fBind.LocalName);
 
-                    if (tabBind.Style != CESEnum_TabStyle.Vertical)
+                    if (tabBind.Style != CESEnum_TabStyle.byCol)
                     {
                         localDba.DeleteTable(tabName, condParams);
 
@@ -819,7 +819,7 @@ namespace EsWeb.Utility.ESWebCore
                         cESParams newParamsExpCol = new cESParams();
                         newParamsExpCol.SetText(0, "kk", thisBook.kk);
                         newParamsExpCol.SetInt(1, "mark", 1); 
-                        if (tabBind.Style == CESEnum_TabStyle.Horizontal)
+                        if (tabBind.Style == CESEnum_TabStyle.byRow)
                         {
                             newParams.SetInt(2, "rn", r - tabBind.Rng.r1 + 1);
                             localDba.InsertTable(tabName, newParams);

@@ -113,7 +113,7 @@ namespace EsWeb.Utility.ESWebCore
                                     f_cell.txt = f1_cell.txt;
                                     if (!string.IsNullOrEmpty(f_cell.v))
                                     {
-                                        if (f1.BaseType == CESEnum_BaseType.Picture && !string.IsNullOrEmpty(f_cell.src))
+                                        if (f1.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(f_cell.src))
                                         {
                                             // A picture or attachment cell gets a fresh tick-based
                                             // value as its key. Files copied for it then do not

@@ -296,7 +296,7 @@ namespace EsWeb.Utility.ESWebCore
                 }
                 else
                 {
-                    if (atxt != null && atxt.Length > 0 && bt != CESEnum_BaseType.Link && bt != CESEnum_BaseType.Image)
+                    if (atxt != null && atxt.Length > 0 && bt != CESEnum_BaseType.esBaseTypeLink && bt != CESEnum_BaseType.esBaseTypePic)
                     {
                         try
                         {
@@ -332,7 +332,7 @@ namespace EsWeb.Utility.ESWebCore
                 }
                 else
                 {
-                    if (bt == CESEnum_BaseType.Image)
+                    if (bt == CESEnum_BaseType.esBaseTypePic)
                     {
                         if (atxt != "")
                         {
@@ -345,7 +345,7 @@ namespace EsWeb.Utility.ESWebCore
                         src = oCell.src;
                     }
                     else
-                    if (bt == CESEnum_BaseType.Link)
+                    if (bt == CESEnum_BaseType.esBaseTypeLink)
                     {
                         if (atxt != "")
                         {
@@ -367,7 +367,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     this.m_oPushResult.PushCell(ref mhResult, sh, r, c, (int)bt, fid, atxt, dispV, createdropdown,
                         style_changed ? editStyleNo.ToString() : "", sn, mia, src,"",appendUpdStack);
-                    if (bt == CESEnum_BaseType.Link && !string.IsNullOrEmpty(atxt) && atxt.StartsWith("L"))
+                    if (bt == CESEnum_BaseType.esBaseTypeLink && !string.IsNullOrEmpty(atxt) && atxt.StartsWith("L"))
                     {
                         // Link values starting with "L" get a "tk" property holding the MD5 of the
                         // value joined with the session id, which ties the link to this session.
@@ -484,10 +484,10 @@ namespace EsWeb.Utility.ESWebCore
             var atxt = v;
 
             CESEnum_BaseType bt = f.BaseType;
-            if (!string.IsNullOrEmpty(atxt) && bt != CESEnum_BaseType.Link && bt != CESEnum_BaseType.Image)
+            if (!string.IsNullOrEmpty(atxt) && bt != CESEnum_BaseType.esBaseTypeLink && bt != CESEnum_BaseType.esBaseTypePic)
             {
                 //日期如果带有00:00:00的话,做特殊处理,去掉如果有
-                if (bt == CESEnum_BaseType.DateTime)
+                if (bt == CESEnum_BaseType.esBaseTypeDate)
                 {
                     // Midnight is dropped textually and the space before it stays, so "x 00:00:00"
                     // becomes "x ".
@@ -496,7 +496,7 @@ namespace EsWeb.Utility.ESWebCore
                         atxt = atxt.Replace("00:00:00", "");
                     }
                 }
-                if (bt == CESEnum_BaseType.DateTime)
+                if (bt == CESEnum_BaseType.esBaseTypeDate)
                 {
                     // The leading space keeps a time such as 10:00:00 from matching. This form
                     // covers an hour written without a leading zero.
@@ -506,7 +506,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
                 }
 
-                if (bt == CESEnum_BaseType.DateTime && f.SpecialBaseType == (int)FldSorT.tm)
+                if (bt == CESEnum_BaseType.esBaseTypeDate && f.SpecialBaseType == (int)FldSorT.tm)
                 {
                     DateTime tm;
                     if (DateTime.TryParse(atxt, out tm))
@@ -516,7 +516,7 @@ namespace EsWeb.Utility.ESWebCore
                         atxt = tm.ToLongTimeString();
                     }
                 }
-                if (bt == CESEnum_BaseType.DateTime && f.SpecialBaseType == (int)FldSorT.dt)
+                if (bt == CESEnum_BaseType.esBaseTypeDate && f.SpecialBaseType == (int)FldSorT.dt)
                 {
                     DateTime dt;
                     if (DateTime.TryParse(atxt, out dt))
@@ -525,7 +525,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
                 }
 
-                if (bt == CESEnum_BaseType.DateTime)
+                if (bt == CESEnum_BaseType.esBaseTypeDate)
                 {
                     double dV = 0;
                     // Pure numbers are read as OLE Automation dates. The integer part counts days
@@ -632,7 +632,7 @@ namespace EsWeb.Utility.ESWebCore
                                 this.setMergeCell(sheetNo, r1, c1, r2, c2);
                             }
                             break;
-                        case CESEnum_TabStyle.Vertical:
+                        case CESEnum_TabStyle.byCol:
                             // One cell is filled per row, each merged across c1..c2.
                             needMerg = c2 > c1;
                             for (j = r1; j <= r2; j++)
@@ -646,7 +646,7 @@ namespace EsWeb.Utility.ESWebCore
                                 }
                             }
                             break;
-                        case CESEnum_TabStyle.Horizontal:
+                        case CESEnum_TabStyle.byRow:
                             // One cell is filled per column, each merged down r1..r2.
                             needMerg = r2 > r1;
                             for (j = c1; j <= c2; j++)
@@ -904,7 +904,7 @@ namespace EsWeb.Utility.ESWebCore
                 case CESEnum_StdType.InfoCollection:
                     result = editStyle.infoCollection;
                     break;
-                case CESEnum_StdType.FormControl:
+                case CESEnum_StdType.stdFormControl:
                     result = editStyle.formControl;
                     break;
                 default:

@@ -132,14 +132,7 @@ namespace EsWeb.Utility.ESWebCore {
         /// must have room for them.
         /// </summary>
         xlTree = 117,
-        xlSunBurst = 120,
-        // Other spellings of these members in the web site (EsWeb).
-        xl3DPie = xl3Dpie,
-        xlBarClustered3D = xl3DBarClustered,
-        xlBarStacked1003D = xl3DBarStacked100,
-        xlColumnClustered3D = xl3DColumnClustered,
-        xlColumnStacked1003D = xl3DColumnStacked100,
-        xlLineMarkersStacked100 = xlLIneMarkersStacked100,
+        xlSunBurst = 120
     }
 
     public enum XlDVAlertStyle
