@@ -1,6 +1,0 @@
-namespace EsWeb.Models {
-public partial class WpsRules {}
-public partial class QryFldLinkParam {}
-public partial class DataCond {}
-public partial class ESCalculator {}
-}
