@@ -493,7 +493,7 @@ namespace EsWeb
         /// 将对象转换成json字符串，日期格式为 yyyy-MM-dd HH:mm:ss
         /// </summary>
         /// <param name="obj">对象</param>
-        public static string ToJson(Object obj)
+        public static string ToJson(this Object obj)
         {
             Newtonsoft.Json.Converters.IsoDateTimeConverter timeConverter = new Newtonsoft.Json.Converters.IsoDateTimeConverter();
             // This overrides the default ISO output, so the time zone and fractional seconds are

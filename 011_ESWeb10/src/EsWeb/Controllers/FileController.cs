@@ -528,7 +528,7 @@ namespace EsWeb.Controllers
             {
                 try
                 {
-                    ZipConstants.DefaultCodePage = codePage;
+                    ZipStrings.CodePage = codePage;
                     zip = new ZipFile(path);
                 }
                 catch
@@ -537,7 +537,7 @@ namespace EsWeb.Controllers
                 }
                 finally
                 {
-                    ZipConstants.DefaultCodePage = System.Text.Encoding.Default.CodePage;
+                    ZipStrings.CodePage = System.Text.Encoding.Default.CodePage;
                 }
             }
         }

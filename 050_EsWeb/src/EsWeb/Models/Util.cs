@@ -774,5 +774,45 @@ namespace EsWeb.Models
         }
 
         #endregion
+
+        #region request and string forms the controllers call
+
+        /// <summary>The request's body as text (the stream is read from its start).</summary>
+        public static string GetBody(this HttpRequestBase request)
+        {
+            var s = request.InputStream;
+            s.Position = 0;
+            using (var r = new StreamReader(s, request.ContentEncoding ?? Encoding.UTF8, true, 4096, true))
+                return r.ReadToEnd();
+        }
+
+        public static string UrlDecode(this string s)
+        {
+            return HttpUtility.UrlDecode(s ?? "");
+        }
+
+        public static T ConvertTo<T>(this string s)
+        {
+            return s == null ? default(T) : (T)Convert.ChangeType(s, typeof(T), CultureInfo.InvariantCulture);
+        }
+
+        public static string MD5_Str(this string s)
+        {
+            return Pubfunc.MD5_Str(s);
+        }
+
+        public static bool f_itemExists(this string item, string itemList, string splitChar = ",")
+        {
+            return Pubfunc.f_itemExists(item, itemList, splitChar);
+        }
+
+
+        /// <summary>Makes the archive store its entry names as UTF-8, so that names in any script survive.</summary>
+        public static ICSharpCode.SharpZipLib.Zip.ZipFile UseUnicodeText(this ICSharpCode.SharpZipLib.Zip.ZipFile zip)
+        {
+            zip.EntryFactory = new ICSharpCode.SharpZipLib.Zip.ZipEntryFactory { IsUnicodeText = true };
+            return zip;
+        }
+        #endregion
     }
 }

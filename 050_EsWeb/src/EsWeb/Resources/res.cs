@@ -7,6 +7,9 @@ namespace EsWeb.Resources
     {
         private static ResourceManager s_rm;
 
+        /// <summary>The culture the texts are looked up in (null: the thread's UI culture).</summary>
+        public static System.Globalization.CultureInfo Culture { get; set; }
+
         public static ResourceManager ResourceManager
         {
             get { return s_rm ?? (s_rm = new ResourceManager("EsWeb.Resources.res", typeof(res).Assembly)); }
