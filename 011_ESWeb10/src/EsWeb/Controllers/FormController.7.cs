@@ -320,13 +320,13 @@ namespace EsWeb.Controllers
             Dictionary<string, Dictionary<string, object>> data = new Dictionary<string, Dictionary<string, object>>();
             //准备外部参数字典
             Dictionary<string, string> kvs = ps==null? new Dictionary<string,string>(StringComparer.OrdinalIgnoreCase):
-                ps.ToDictionary(p => p.name, p => p.val,StringComparer.OrdinalIgnoreCase);
+                ps.ToDictionary(p => p.Name, p => p.Value,StringComparer.OrdinalIgnoreCase);
 
             //基于结果表作为参数执行规则
             ApplyRule(rtId, data, kvs, tabs);
 
             Dictionary<string, string> kvStds = stds==null? new Dictionary<string,string>(StringComparer.OrdinalIgnoreCase):
-                stds.ToDictionary(p => p.name, p => p.val,StringComparer.OrdinalIgnoreCase);
+                stds.ToDictionary(p => p.Name, p => p.Value,StringComparer.OrdinalIgnoreCase);
 
             // Adds user-info values for LinkInput standard fields before field data is built, and
             // never overrides a value the caller sent.

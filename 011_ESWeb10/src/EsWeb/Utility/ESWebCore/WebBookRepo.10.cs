@@ -665,7 +665,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     continue;
                 }
-                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.RtfId == iRtfId);
+                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.fldId == iRtfId);
                 // 取值
                 if (autoSaveFillFld != null)
                 {
@@ -742,7 +742,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     continue;
                 }
-                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.RtfId == iRtfId);
+                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.fldId == iRtfId);
                 if (autoSaveFillFld != null)
                 {
                     // F2.1,T1,
