@@ -65,10 +65,18 @@ namespace EsWeb.Models
 
         public static void WriteSetting(string key, string value)
         {
+            WriteSetting(new Dictionary<string, string> { { key, value } });
+        }
+
+        public static void WriteSetting(IDictionary<string, string> values)
+        {
             var cfg = WebConfigurationManager.OpenWebConfiguration(HostingEnvironment.ApplicationVirtualPath ?? "~");
             var settings = cfg.AppSettings.Settings;
-            if (settings[key] == null) settings.Add(key, value ?? "");
-            else settings[key].Value = value ?? "";
+            foreach (var kv in values)
+            {
+                if (settings[kv.Key] == null) settings.Add(kv.Key, kv.Value ?? "");
+                else settings[kv.Key].Value = kv.Value ?? "";
+            }
             cfg.Save(ConfigurationSaveMode.Modified);
             ConfigurationManager.RefreshSection("appSettings");
         }
@@ -375,11 +383,17 @@ namespace EsWeb.Models
                 return string.Concat(md5.ComputeHash(fs).Select(b => b.ToString("x2")));
         }
 
-        public static int IntVal(object o)
+        public static int IntVal(object o, int dft = 0)
         {
-            if (o == null || o is DBNull) return 0;
+            if (o == null || o is DBNull) return dft;
             if (o is int i) return i;
-            return double.TryParse(o.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, out var d) ? (int)d : 0;
+            return double.TryParse(o.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, out var d) ? (int)d : dft;
+        }
+
+        /// <summary>The items of a list separated by sep (empty items dropped).</summary>
+        public static string[] ToArray(string s, string sep)
+        {
+            return string.IsNullOrEmpty(s) ? new string[0] : s.Split(new[] { sep }, StringSplitOptions.RemoveEmptyEntries);
         }
 
         public static int ToInt(this string s, int dft = 0)
