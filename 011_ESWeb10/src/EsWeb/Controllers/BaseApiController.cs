@@ -1294,7 +1294,7 @@ namespace EsWeb.Controllers
             {
                 var srepo = new ESSheetPropRepo();
                 srepo.Connect(st);
-                var wm = srepo.GetWaterMarking();
+                var wm = srepo.GetWaterMarking("", 0);
                 if (wm != null)
                 {
                     if (wm.WaterMarking.Type == 1) //图片
@@ -1333,7 +1333,7 @@ namespace EsWeb.Controllers
             MakeJWT("");
 
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.Open, "", "");
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopLogin, "", "");
 
             // 启动心跳侦测线程
             StartCheckConnThread();

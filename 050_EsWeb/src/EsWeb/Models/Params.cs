@@ -244,4 +244,11 @@ namespace EsWeb.Models
         public string Layout { get; set; }
         public List<string> Parts { get; set; } = new List<string>();
     }
+
+    /// <summary>One BI site of ESHome.BIUrl (a JSON list): the address users reach the site by, and the BI's URL.</summary>
+    public class BIUrlModel
+    {
+        public string LoginServer { get; set; }
+        public string BIUrl { get; set; }
+    }
 }

@@ -127,6 +127,21 @@ namespace EsWeb.Models
             return Path.Combine(MapPath("~/chart"), name ?? "");
         }
 
+        /// <summary>
+        /// The database's favicon: the layout's icon (a data URL or Base64 image) written to path when the file is
+        /// missing or older than the layout; the file's URL, or "" when the layout has no icon.
+        /// </summary>
+        public static string GetFavIco(WebSettingLayout layout, string path)
+        {
+            if (layout == null || string.IsNullOrEmpty(layout.Icon)) return "";
+            if (!File.Exists(path) || File.GetLastWriteTime(path) < layout.LastUpdTime)
+            {
+                Directory.CreateDirectory(Path.GetDirectoryName(path));
+                File.WriteAllBytes(path, Convert.FromBase64String(layout.Icon.Substring(layout.Icon.IndexOf(',') + 1)));
+            }
+            return MakeRelative(path);
+        }
+
         /// <summary>A file outside the site served by FileController.Img: imgs/dynamic/&lt;path in Base64url&gt;.</summary>
         public static string DynamicImgPath(string physicalPath)
         {
