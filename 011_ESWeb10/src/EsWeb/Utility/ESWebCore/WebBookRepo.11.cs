@@ -565,7 +565,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
                 }
                 Rules rules = new Rules(this, m_conn);
-                rules.Rule_TriggerRule(fldIds, fld.Parent);
+                rules.Rule_TriggerRule(string.Join(",", fldIds), fld.Parent);
                 var trigger = rules.TriggerList;
                 if (trigger.AutoIds.Count > 0)
                 {

@@ -765,7 +765,7 @@ namespace EsWeb.Utility.ESWebCore
                 String OpenRules = "";
 
                 // 取得打开时需要执行的规则
-                Rules.GetOpenDoRule_(ref m_oRuleQrys, thisBook, tsNode, out OpenRules, changedFlds);
+                Rules.GetOpenDoRule_(ref m_oRuleQrys, thisBook, tsNode, ref OpenRules, changedFlds);
                 if (OpenRules.Length > 0)
                 {
                     // Open rules run as a page load when the book is visible and as autofilling
