@@ -1,5 +1,6 @@
 // Stand-in for the Windows service controller (System.ServiceProcess), which can't reach a Windows
-// service here: the members NfsSvrConfig calls to restart the file server's service. Each named
+// service here: the members NfsSvrConfig calls to restart the file server's service, and EsWeb's Service
+// (ESSysAdmin) to find and stop one. Each named
 // service keeps its status for the process; Start and Stop take effect at once.
 using System;
 using System.Collections.Generic;
@@ -25,6 +26,32 @@ namespace System.ServiceProcess
         public ServiceController(string name)
         {
             serviceName = name;
+        }
+
+        public string ServiceName
+        {
+            get { return serviceName; }
+        }
+
+        /// <summary>A service can be stopped while it runs.</summary>
+        public bool CanStop
+        {
+            get { return Status == ServiceControllerStatus.Running; }
+        }
+
+        /// <summary>The services this process has started or stopped.</summary>
+        public static ServiceController[] GetServices()
+        {
+            lock (statuses)
+            {
+                var list = new List<ServiceController>();
+                foreach (var name in statuses.Keys) list.Add(new ServiceController(name));
+                return list.ToArray();
+            }
+        }
+
+        public void Close()
+        {
         }
 
         public ServiceControllerStatus Status

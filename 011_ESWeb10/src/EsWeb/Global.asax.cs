@@ -487,7 +487,7 @@ namespace EsWeb.Utility
             {
                 // The shared workbook m_oXl is passed in, so it must already be loaded before this
                 // call. Any exception becomes a false result with its message in sErr.
-                if (new ESDrawing.Element.ModGetWebContent()
+                if (new ModGetWebContent()
                     .tmp_createWebContent(ref sCss, shXml, sXml, sFilePath, ref sErr,m_oXl) == false)
                 {
                     return false;

@@ -559,7 +559,7 @@ namespace EsWeb.Models
 
             // The signature covers the exact timestamp, nonce and url returned below, so the page
             // must pass those same values to wx.config.
-            string timestamp = Pubfunc.GetTimestamp(GetTimestampType.Second);
+            string timestamp = Pubfunc.GetTimestamp(1);
 
             string nonceStr = Pubfunc.RandomString(10);     //随机数
 

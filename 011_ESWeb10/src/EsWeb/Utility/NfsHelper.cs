@@ -266,7 +266,7 @@ public class NfsHelper
         if (HasParentSegment(filename))
             return false;
         var iCode = 0;
-        if (!m_oCmd.Upload(server["server"], server["port"].ToInt32(), server["winUser"], server["winUserPwd"], localPath, Extensions.PathCombine(server["path"], tpath, filename), false, ref iCode))
+        if (!m_oCmd.Upload(server["server"], server["port"].ToInt32(), server["winUser"], server["winUserPwd"], localPath, global::Extensions.PathCombine(server["path"], tpath, filename), false, ref iCode))
             return false;
         return true;
     }
