@@ -231,7 +231,7 @@ namespace EsWeb.Controllers
             var data = from it in baseTables.Split(new char[] { ',', }, StringSplitOptions.RemoveEmptyEntries)
                        select new
                        {
-                           Id = ConvertHelper.ToInt(it),
+                           Id = ConvertHelper.ToInt32(it),
                            Name = ConvertHelper.ToString(it),
                        };
             var conds = LinkCondParam.FromXml(bo.JoinCond);

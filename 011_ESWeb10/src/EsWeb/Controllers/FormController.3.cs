@@ -39,7 +39,7 @@ namespace EsWeb.Controllers
 			foreach (var it in data)
 			{
 				// An unknown tid or fid leaves tab or fld null, and the next lines then throw.
-				var tab = tabs.Where(t => t.Id == ConvertHelper.ToInt(it["tid"])).FirstOrDefault();
+				var tab = tabs.Where(t => t.Id == ConvertHelper.ToInt32(it["tid"])).FirstOrDefault();
 				var fld = tab.Flds.Where(f => f.Id == int.Parse(it["fid"])).FirstOrDefault();
 				var node = doc.CreateElement("cond");
 				node.SetAttribute("rttId", it["tid"]);
@@ -171,7 +171,7 @@ namespace EsWeb.Controllers
 		public ApiResult GetExportNameFlds(string rtId)
 		{
 			var tabs = GetRtTables(rtId);
-			var tab = tabs.Find(t => t.Id == ConvertHelper.ToInt(rtId));
+			var tab = tabs.Find(t => t.Id == ConvertHelper.ToInt32(rtId));
 			if (tab != null)
 			{
 				var flds = tab.Fields.Where(f => f.Type == (int)ESEnum_DataType.Txt).Select(f => new
@@ -240,7 +240,7 @@ namespace EsWeb.Controllers
 						{
 							ms.Close();
 							ms = CTFunctions.MemoryStreamFromFile(unSignZip);
-							File.Delete(unSignZip);
+							System.IO.File.Delete(unSignZip);
 						}
 
 						// With unzip, the HTML preview is written to a fixed htmlExport.zip under
@@ -446,7 +446,7 @@ namespace EsWeb.Controllers
 								int pk = FindPk(dt.Columns);
 								for (int k = 0; k < valueTable.Rows.Count; k++)
 								{
-									var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
+									var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
 									var dic = new Dictionary<string, string>();
 									// An empty ids string is passed when dt has no rows.
 									var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
@@ -518,7 +518,7 @@ namespace EsWeb.Controllers
 									int Pk = FindPk(dt.Columns);
 									for (int k = 0; k < valueTable.Rows.Count; k++)
 									{
-										var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
+										var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
 										var dic = new Dictionary<string, string>();
 										var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
 										if (rtType == 0)
@@ -708,7 +708,7 @@ namespace EsWeb.Controllers
 		{
 			// Columns whose names parse as field ids of picture-style fields. Names that are not
 			// numbers give 0 and normally match no field.
-			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false) != null && ConvertHelper.ToInt(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false).Style) == (int)CESEnum_ControlType.图片).Select(c => c.ColumnName);
+			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.图片).Select(c => c.ColumnName);
 			List<string> picIds = new List<string>();
 			if (picFlds.Count() > 0)
 			{
@@ -725,7 +725,7 @@ namespace EsWeb.Controllers
 			}
 
 			//连接字段
-			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false) != null && ConvertHelper.ToInt(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false).Style) == (int)CESEnum_ControlType.关联).Select(c => c.ColumnName);
+			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.关联).Select(c => c.ColumnName);
 			List<string> laIds = new List<string>();
 			if (laFlds.Count() > 0)
 			{

@@ -141,10 +141,10 @@ namespace EsWeb.Controllers
                 }
                 exportName = exportName.Substring(1);
 
-                if (File.Exists(dir + Path.DirectorySeparatorChar + exportName + ext))
+                if (System.IO.File.Exists(dir + Path.DirectorySeparatorChar + exportName + ext))
                 {
                     var idx = 1;
-                    while (File.Exists(dir + Path.DirectorySeparatorChar + exportName + "(" + (++idx) + ")" + ext)) ;
+                    while (System.IO.File.Exists(dir + Path.DirectorySeparatorChar + exportName + "(" + (++idx) + ")" + ext)) ;
                     exportName = exportName + "(" + idx + ")";
                 }
 
@@ -187,7 +187,7 @@ namespace EsWeb.Controllers
                 {
                     foreach (var str in oDicPdf.Keys)
                     {
-                        File.Delete(str);
+                        System.IO.File.Delete(str);
                     }
                 }
             }

@@ -22,6 +22,7 @@ using Newtonsoft.Json;
 
 
 using NPOI.HPSF;
+using Util = EsWeb.Models.Util;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;

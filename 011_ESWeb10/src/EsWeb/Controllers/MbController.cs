@@ -1053,7 +1053,7 @@ namespace EsWeb.Controllers
             // icon values pass through unchanged.
             if (!string.IsNullOrWhiteSpace(f.Icon) && f.Icon.Contains(Path.DirectorySeparatorChar + "chart" + Path.DirectorySeparatorChar))
             {
-                f.Icon = Util.MakeRelative(f.Icon, false);
+                f.Icon = Util.MakeRelative(f.Icon);
             }
         }
 

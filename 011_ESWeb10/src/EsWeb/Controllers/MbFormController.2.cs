@@ -99,7 +99,7 @@ namespace EsWeb.Controllers
                                 // work directory. The display text then shows that file name
                                 // instead of the raw value.
                                 path = Path.GetFileName(path);
-                                src = Util.MakeRelative(Pubfunc.FileSpec(st.loginInfo.workDir, path), false);
+                                src = Util.MakeRelative(Pubfunc.FileSpec(st.loginInfo.workDir, path));
                                 txt = path;
                             }
                         }

@@ -342,7 +342,7 @@ namespace EsWeb.Controllers
             {
                 fileType = Path.GetExtension(map[picNo]);
                 tempdir = tempdir + Path.DirectorySeparatorChar + newNo + fileType;
-                File.Copy(map[picNo], tempdir);
+                System.IO.File.Copy(map[picNo], tempdir);
                 return fm.SetFile2Fld(tempdir, rtfId,  rowIndex, "", "",null);
             }
             newNo = picNo;

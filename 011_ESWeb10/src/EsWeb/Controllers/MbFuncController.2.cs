@@ -439,7 +439,7 @@ namespace EsWeb.Controllers
           // The icon is kept only when it contains "chart", and in that case it is turned into a
           // URL. Otherwise it is cleared, and the icon from IconProp takes precedence in the
           // response when one is present.
-          funcInfo.Icon = funcInfo.Icon.Contains("chart")?Util.MakeRelative(funcInfo.Icon, false):"";
+          funcInfo.Icon = funcInfo.Icon.Contains("chart")?Util.MakeRelative(funcInfo.Icon):"";
           var repoM = new cESM();
           repoM.Connect(thisConn.m_stateForEsCore3, "", "");
           // Records the form in the user's recent functions list, passing 10 as the limit

@@ -11,6 +11,7 @@ using System.Web.Http;
 using Fleck;
 using Newtonsoft.Json.Linq;
 using NPOI.HPSF;
+using Util = EsWeb.Models.Util;
 using System.Data;
 using System.DirectoryServices;
 using System.Net.Http;

@@ -286,7 +286,7 @@ namespace EsWeb.Controllers
                     // the client.
                     if (!string.IsNullOrWhiteSpace(func.Icon) && func.Icon.Contains(System.IO.Path.DirectorySeparatorChar + "chart" + System.IO.Path.DirectorySeparatorChar))
                     {
-                        func.Icon = Util.MakeRelative(func.Icon, false);
+                        func.Icon = Util.MakeRelative(func.Icon);
                     }
 
                     // An item without IconProp gets one built from its icon that uses the theme
@@ -307,7 +307,7 @@ namespace EsWeb.Controllers
 
                 if (!string.IsNullOrWhiteSpace(func.Icon) && func.Icon.Contains(System.IO.Path.DirectorySeparatorChar + "chart" + System.IO.Path.DirectorySeparatorChar))
                 {
-                    func.Icon = Util.MakeRelative(func.Icon, false);
+                    func.Icon = Util.MakeRelative(func.Icon);
                 }
 
                 func.IconProp = !string.IsNullOrWhiteSpace(func.IconProp) ? func.IconProp : new IconProp { icon = func.Icon, iconProp = new IconColorProp { useThemeColor = true } }.ToJson();

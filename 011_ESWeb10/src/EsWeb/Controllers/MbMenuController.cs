@@ -326,7 +326,7 @@ namespace EsWeb.Controllers
                                     rtId = isModule ? "" : s.RtId,
                                     qryId = isModule ? s.RtId : "",
                                     id = s.RtId,
-                                    icon = iconProp != null ? iconProp.icon : Util.MakeRelative(s.Icon, false),
+                                    icon = iconProp != null ? iconProp.icon : Util.MakeRelative(s.Icon),
                                     iconProp = iconProp != null ? iconProp.iconProp : null,
                                     style = s.Style,
                                     link = s.Link
@@ -740,7 +740,7 @@ namespace EsWeb.Controllers
                                 {
                                     var img = imgs[i];
                                     var ipath = Util.MapPath(Redirect_Host + img);
-                                    if (File.Exists(ipath))
+                                    if (System.IO.File.Exists(ipath))
                                     {
                                         zipFile.Add(new MSDataSource(new FileStream(ipath,FileMode.Open)), Path.GetFileName(img), CompressionMethod.Stored);
                                     }

@@ -35,7 +35,7 @@ namespace EsWeb.Controllers
                 ret[i].OrdNum = i + 1;
                 if (!string.IsNullOrWhiteSpace(ret[i].Img))
                 {
-                    ret[i].Img = Util.MakeRelative(ret[i].Img, false);
+                    ret[i].Img = Util.MakeRelative(ret[i].Img);
                 }
             }
             if (!string.IsNullOrWhiteSpace(kind))
@@ -66,7 +66,7 @@ namespace EsWeb.Controllers
             ResBlog v = rp.GetOne(resId);
             if (!string.IsNullOrWhiteSpace(v.Img))
             {
-                v.Img = Util.MakeRelative(v.Img, false);
+                v.Img = Util.MakeRelative(v.Img);
             }
             return Api(new {
                 Body = v.Body,

@@ -220,7 +220,7 @@ namespace EsWeb.Controllers
                 t.AppName,
                 dbExists = oIDBM.CheckDbExists(t.Db),
                 dbPath = Path.Combine(sBakPath,string.Format(sFileName,t.Db)),
-                btn1 = File.Exists(Path.Combine(sBakPath,string.Format(sFileName,t.Db)))
+                btn1 = System.IO.File.Exists(Path.Combine(sBakPath,string.Format(sFileName,t.Db)))
             });
 
             return Api(new{
@@ -462,7 +462,7 @@ namespace EsWeb.Controllers
                         {   oApp.AppId,
                             oApp.AppName,
                             oApp.Db,
-                            path = File.Exists(sNFSCfgPath)?sNFSCfgPath:""
+                            path = System.IO.File.Exists(sNFSCfgPath)?sNFSCfgPath:""
                         });
                     }
                 }
@@ -1965,7 +1965,7 @@ namespace EsWeb.Controllers
                             return Api(new{dbManageToolManage = true});
 
                         //数据库管理工具目录(manageTool)无效
-                        if(!File.Exists(Path.Combine(manageTool,DBHelper.GetDumpexeName(dbmsType))))
+                        if(!System.IO.File.Exists(Path.Combine(manageTool,DBHelper.GetDumpexeName(dbmsType))))
                             return Api(new{dbManageToolManageInvalid = true});
                     }
                 }
@@ -2931,9 +2931,9 @@ namespace EsWeb.Controllers
         {
             if (shareDocUseSSL)
             {
-                if (!File.Exists(shareDocSvrSSLCertFile))
+                if (!System.IO.File.Exists(shareDocSvrSSLCertFile))
                     EchoError(-1, Util.GetString(mRm,"R29129","cert 文件不存在，请重新输入"));
-                if (!File.Exists(shareDocSvrSSLKeyFile))
+                if (!System.IO.File.Exists(shareDocSvrSSLKeyFile))
                     EchoError(-1, Util.GetString(mRm,"R29131","key 文件不存在，请重新输入"));
             }
 
@@ -2980,7 +2980,7 @@ namespace EsWeb.Controllers
             string nginxPath = Path.Combine(esInstallPath, "nginx", "conf", "nginx.conf");
 
             string qzAicString = "";
-            if (File.Exists(qzAicPath))
+            if (System.IO.File.Exists(qzAicPath))
             {
                 TextReader tr = new StreamReader(qzAicPath, Encoding.UTF8);
                 qzAicString = tr.ReadToEnd();
@@ -3503,12 +3503,12 @@ namespace EsWeb.Controllers
                 // Img 为当前存储的图片，先拷贝到工作目录，然后进行文件系统的相关操作保持逻辑统一
                 const string logoName = "LoginImage";
                 curLogoPath = st.loginInfo.workDir + Path.DirectorySeparatorChar + logoName + ".png";
-                if(File.Exists(Global.m_oSysSetting.LoginImage))
+                if(System.IO.File.Exists(Global.m_oSysSetting.LoginImage))
                 {
-                    if(File.Exists(curLogoPath))
-                        File.Delete(curLogoPath);
-                    File.Copy(Global.m_oSysSetting.LoginImage, curLogoPath);
-                    File.Delete(Global.m_oSysSetting.LoginImage);
+                    if(System.IO.File.Exists(curLogoPath))
+                        System.IO.File.Delete(curLogoPath);
+                    System.IO.File.Copy(Global.m_oSysSetting.LoginImage, curLogoPath);
+                    System.IO.File.Delete(Global.m_oSysSetting.LoginImage);
                 }
 
                 oldLogoPath = Util.MakeRelative(curLogoPath);
@@ -3551,8 +3551,8 @@ namespace EsWeb.Controllers
 
                 const string logoName = "LoginImage";
                 curLogoPath = st.loginInfo.workDir + Path.DirectorySeparatorChar + logoName + ".png";
-                if(File.Exists(curLogoPath))
-                    File.Delete(curLogoPath);
+                if(System.IO.File.Exists(curLogoPath))
+                    System.IO.File.Delete(curLogoPath);
                 file.SaveAs(curLogoPath);
             }
             Global.m_oSysSetting.LoginNewsUrl = "";

@@ -130,16 +130,16 @@ namespace EsWeb.Controllers
             try
             {
                 fileName = st.loginInfo.workDir + Path.DirectorySeparatorChar + fileName.FilterInvalidChar();
-                if (File.Exists(fileName))
+                if (System.IO.File.Exists(fileName))
                 {
-                    File.Delete(fileName);
+                    System.IO.File.Delete(fileName);
                 }
                 var ok = ExcelHelper.WriteExcel(dt, fileName);
                 var result = Api(-1, mRm.GetString("R84011"));
                 if (ok)
                 {
                     var tarField = Path.GetFileName(fileName);
-                    if (!string.IsNullOrWhiteSpace(fileName) && File.Exists(fileName))
+                    if (!string.IsNullOrWhiteSpace(fileName) && System.IO.File.Exists(fileName))
                     {
                         string respPath = "";
                         if (!string.IsNullOrEmpty(fileDir) && Directory.Exists(fileDir))
@@ -147,7 +147,7 @@ namespace EsWeb.Controllers
                             var fileList = Directory.GetFiles(fileDir, "*");
                             if (fileList.Length > 0)
                             {
-                                File.Move(fileName, fileDir + Path.DirectorySeparatorChar + tarField);
+                                System.IO.File.Move(fileName, fileDir + Path.DirectorySeparatorChar + tarField);
                                 fileList = Directory.GetFiles(fileDir, "*");
                                 fileName = st.loginInfo.workDir + Path.DirectorySeparatorChar + tarField.Split('.')[0] + ".zip";
                                 var zip = ZipFile.Create(fileName);
@@ -528,15 +528,15 @@ namespace EsWeb.Controllers
                         var valueObj = u.AddProp.List[setting.Name];
                         if (setting.BaseType == CESEnum_BaseType.esBaseTypeLink)
                         {//文件类型，复制文件到目录中
-                            if (valueObj != null && !string.IsNullOrEmpty(valueObj.ToString()) && File.Exists(valueObj.ToString().Substring(0, valueObj.ToString().LastIndexOf("."))))
+                            if (valueObj != null && !string.IsNullOrEmpty(valueObj.ToString()) && System.IO.File.Exists(valueObj.ToString().Substring(0, valueObj.ToString().LastIndexOf("."))))
                             {
                                 var tarFile = Path.GetFileName(valueObj.ToString());
                                 var tarFile2 = fileDir + Path.DirectorySeparatorChar + tarFile;
-                                if (File.Exists(tarFile2))
+                                if (System.IO.File.Exists(tarFile2))
                                 {
-                                    File.Delete(tarFile2);
+                                    System.IO.File.Delete(tarFile2);
                                 }
-                                File.Move(valueObj.ToString().Substring(0, valueObj.ToString().LastIndexOf(".")), tarFile2);
+                                System.IO.File.Move(valueObj.ToString().Substring(0, valueObj.ToString().LastIndexOf(".")), tarFile2);
                                 valueObj = tarFile;
                             }
 

@@ -122,18 +122,18 @@ namespace EsWeb.Controllers
                         // A File property holds a path with an extra extension. The real file is
                         // the same path with the last "." part removed; for example, "x\a.pdf.1"
                         // refers to "x\a.pdf". The cell is used only when that file exists.
-                        if (setting.BaseType == CESEnum_BaseType.esBaseTypeLink && v != null && !string.IsNullOrEmpty(v.ToString()) && File.Exists(v.ToString().Substring(0, v.ToString().LastIndexOf("."))))
+                        if (setting.BaseType == CESEnum_BaseType.esBaseTypeLink && v != null && !string.IsNullOrEmpty(v.ToString()) && System.IO.File.Exists(v.ToString().Substring(0, v.ToString().LastIndexOf("."))))
                         {
                             string fileName = Path.GetFileName(v.ToString());
                             string newFile = fileDir + Path.DirectorySeparatorChar + fileName;
-                            if (File.Exists(newFile))
+                            if (System.IO.File.Exists(newFile))
                             {
-                                File.Delete(newFile);
+                                System.IO.File.Delete(newFile);
                             }
                             // The file is moved, not copied, into the export folder, so it is no
                             // longer at its old path after the export. The cell then holds only
                             // the bare file name, which points to the copy in the exported folder.
-                            File.Move(v.ToString().Substring(0, v.ToString().LastIndexOf(".")), newFile);
+                            System.IO.File.Move(v.ToString().Substring(0, v.ToString().LastIndexOf(".")), newFile);
                             v = fileName;
                         }
                         // Extra-property columns begin at index 4, after the four fixed columns,
@@ -509,7 +509,7 @@ namespace EsWeb.Controllers
                     // listing its directory entry first.
                     Directory.CreateDirectory(Path.GetDirectoryName(fullPath));
                     using (Stream input = zf.GetInputStream(entry))
-                    using (FileStream output = File.Create(fullPath))
+                    using (FileStream output = System.IO.File.Create(fullPath))
                     {
                         input.CopyTo(output);
                     }

@@ -300,7 +300,7 @@ namespace EsWeb.Controllers
                                 if (esAddPropSetting.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(propValue))
                                 {
                                     propValue = extractZipPath + Path.DirectorySeparatorChar + userRow[esAddPropSetting.Name];
-                                    if (!File.Exists(propValue))
+                                    if (!System.IO.File.Exists(propValue))
                                     {
                                         propValue = "";
                                     }

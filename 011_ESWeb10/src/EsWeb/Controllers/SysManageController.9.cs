@@ -392,14 +392,14 @@ namespace EsWeb.Controllers
         {
             GetAllApp();
             var logFile = st.loginInfo.workDir + Path.DirectorySeparatorChar + "TaskScheLog.txt";
-            if (File.Exists(logFile))
+            if (System.IO.File.Exists(logFile))
             {
-                File.Delete(logFile);
+                System.IO.File.Delete(logFile);
             }
             var m_repository = new ESAutoTaskRepo();
             m_repository.Connect(thisConn.m_stateForEsCore3,"ESSystem","");
             m_repository.SaveLog(logFile);
-            if (!File.Exists(logFile))
+            if (!System.IO.File.Exists(logFile))
             {
                 return Api(ApiResultType.Error, "save-log fail");
             }
@@ -609,9 +609,9 @@ namespace EsWeb.Controllers
         public ApiResult SaveLog(int logType)
         {
             var logFile = st.loginInfo.workDir + Path.DirectorySeparatorChar + "log.txt";
-            if (File.Exists(logFile))
+            if (System.IO.File.Exists(logFile))
             {
-                File.Delete(logFile);
+                System.IO.File.Delete(logFile);
             }
 
             if (logType == 0)
@@ -633,7 +633,7 @@ namespace EsWeb.Controllers
                 m_LoginLogRepo.SaveLog(logFile);
             }
 
-            if (!File.Exists(logFile))
+            if (!System.IO.File.Exists(logFile))
             {
                 return Api(ApiResultType.Error, "save-log fail");
             }
