@@ -291,7 +291,7 @@ namespace EsWeb.Controllers
                rcIds = rcId,
             };
             var recordCount = 0;
-            var rs = repo.GetAll(filter, out recordCount, size, page, sort,(CESEnum_OrdType)order);
+            var rs = repo.GetAll(filter, ref recordCount, size, page, sort,(CESEnum_OrdType)order);
             if (rs == null)
             {
                 EchoError(repo);

@@ -405,7 +405,7 @@ namespace EsWeb.Controllers
                             this.EchoError(repo_tree);
                         }
                         int lastLayer = 0;
-                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, out lastLayer, "", "", this.thisConn.localDba))
+                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, ref lastLayer, "", "", this.thisConn.localDba))
                         {
                             this.EchoError(repo_tree);
                         }
@@ -595,7 +595,7 @@ namespace EsWeb.Controllers
                             this.EchoError(repo_tree);
                         }
                         int lastLayer = 0;
-                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, out lastLayer, "", "", this.thisConn.localDba))
+                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, ref lastLayer, "", "", this.thisConn.localDba))
                         {
                             this.EchoError(repo_tree);
                         }
@@ -657,7 +657,7 @@ namespace EsWeb.Controllers
                                 this.EchoError(repo_list);
                             }
                             int rgconn = 0;
-                            CLDBCommon.IESRecordset rcd = repo_list.Execute(slist, out rgconn, 0, 1);
+                            CLDBCommon.IESRecordset rcd = repo_list.Execute(slist, ref rgconn, 0, 1);
                             if (rcd == null)
                             {
                                 this.EchoError(repo_list);

@@ -297,7 +297,7 @@ namespace EsWeb.Controllers
             string sMessage = "";
             // Name uniqueness is checked before anything is written, so a clash leaves the
             // database untouched.
-            if (!repo.CheckUnique(role, out sMessage))
+            if (!repo.CheckUnique(role, ref sMessage))
                 return Api(-1, (int)ESEnumOtherVal.EM_ESCORE_GENERAL + ":" + sMessage);
             if (!repo.Save(role, dba)) 
             {
@@ -733,7 +733,7 @@ namespace EsWeb.Controllers
                 string error = "";
                 // The roles are passed as one comma-separated string; failure is detected from
                 // ErrNumber instead of a return value.
-                repo.Delete_n(roles, out error);
+                repo.Delete_n(roles, ref error);
                 if (repo.ErrNumber != 0) {
                     return Api(-1, repo.ErrNumber + ":" + repo.ErrDescription);
                 }

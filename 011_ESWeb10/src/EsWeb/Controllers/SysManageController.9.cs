@@ -27,7 +27,7 @@ namespace EsWeb.Controllers
             var res = false;
             if (state == 0)
             {
-                res = m_repository.SendWaitingEmail(selIds, out retMsg);
+                res = m_repository.SendWaitingEmail(selIds, ref retMsg);
             }
             else
             {
@@ -35,7 +35,7 @@ namespace EsWeb.Controllers
                 {
                     return Api(ApiResultType.Error, mRm.GetString("R84212"));
                 }
-                res = m_repository.SendWaitingEmail("", out retMsg);
+                res = m_repository.SendWaitingEmail("", ref retMsg);
             }
             if (!res)
             {
@@ -351,7 +351,7 @@ namespace EsWeb.Controllers
             int count = 0;
             var m_repository = new ESAutoTaskRepo();
             m_repository.Connect(this.st, "", "");
-            var taskLogList = m_repository.GetTaskScheLog(pageId, pageSize, out count, state, taskType, search);
+            var taskLogList = m_repository.GetTaskScheLog(pageId, pageSize, ref count, state, taskType, search);
             var list = new List<ESAutoTaskModel>();
             foreach (var taskLog in taskLogList)
             {
@@ -505,7 +505,7 @@ namespace EsWeb.Controllers
                     startDate = d1,
                     endDate = d2,
                     Desc = search,
-                }, out count, pageSize, pageId, sort, order);
+                }, ref count, pageSize, pageId, sort, order);
                 if (m_repository.ErrNumber != 0)
                 {
                     EchoError(m_repository);
@@ -559,7 +559,7 @@ namespace EsWeb.Controllers
                     endDate = d2,
                     likeStr = search,
                     deptIds = deptIds
-                }, out count, pageSize, pageId, sort, order);
+                }, ref count, pageSize, pageId, sort, order);
                 if (m_repository.ErrNumber != 0)
                 {
                     EchoError(m_repository);

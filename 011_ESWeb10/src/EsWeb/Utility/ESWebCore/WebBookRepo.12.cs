@@ -268,7 +268,7 @@ namespace EsWeb.Utility.ESWebCore {
                     tabs.Add(tableName, oBindFld.LocalName);
 
                     if (oParent.Style != CESEnum_TabStyle.simple) {
-                        m_conn.localDba.DeleteTable(tableName, pk, null, null, null);
+                        localDba.DeleteTable(tableName, pk, null, null, null);
 
                         CLDBCommon.cESParams par = new CLDBCommon.cESParams();
                         par.SetText(0, "kk", this.thisBook.kk, false, false, null);
@@ -278,17 +278,17 @@ namespace EsWeb.Utility.ESWebCore {
                             // r1 = 3 gives rn = 3. Vertical tables store the column offset under
                             // "rn".
                             par.SetInt(2, "rn", r - oParent.Rng.r1 + 1, false, null);
-                            m_conn.localDba.InsertTable(tableName, par, null, null, null);
+                            localDba.InsertTable(tableName, par, null, null, null);
                         } else if (oParent.Style == CESEnum_TabStyle.byCol) {
                             par.SetInt(2, "rn", c - oParent.Rng.c1 + 1, false, null);
-                            m_conn.localDba.InsertTable(tableName, par, null, null, null);
+                            localDba.InsertTable(tableName, par, null, null, null);
                         } else {
                             CLDBCommon.cESParams par2 = new CLDBCommon.cESParams();
                             par2.SetText(0, "kk", this.thisBook.kk, false, false, null);
                             par2.SetInt(1, "mark", 1, false, null);
                             par2.SetInt(2, "rn", r - oParent.Rng.r1 + 1, false, null);
                             par2.SetInt(3, "cn", c - oParent.Rng.c1 + 1, false, null);
-                            m_conn.localDba.InsertTable(tableName, par2, null, null, null);
+                            localDba.InsertTable(tableName, par2, null, null, null);
                         }
                     }
                 }
@@ -314,7 +314,7 @@ namespace EsWeb.Utility.ESWebCore {
 
                 // The update is keyed only by kk, so it writes every row of that table for this
                 // book.
-                m_conn.localDba.UpdateTable(tableName, par3, pk, null, null, null);
+                localDba.UpdateTable(tableName, par3, pk, null, null, null);
             }
 
             //##3 刷新相关值
@@ -400,7 +400,7 @@ namespace EsWeb.Utility.ESWebCore {
                     tabs.Add(tableName, oBindFld.LocalName);
 
                     if (oBindTable.Style != CESEnum_TabStyle.simple) {
-                        m_conn.localDba.DeleteTable(tableName, pk, null, null, null);
+                        localDba.DeleteTable(tableName, pk, null, null, null);
 
 
                         CLDBCommon.cESParams par = new CLDBCommon.cESParams();
@@ -408,17 +408,17 @@ namespace EsWeb.Utility.ESWebCore {
                         par.SetInt(1, "mark", 1, false, null);
                         if (oBindTable.Style == CESEnum_TabStyle.byRow) {
                             par.SetInt(2, "rn", r - oBindTable.Rng.r1 + 1, false, null);
-                            m_conn.localDba.InsertTable(tableName, par, null, null, null);
+                            localDba.InsertTable(tableName, par, null, null, null);
                         } else if (oBindTable.Style == CESEnum_TabStyle.byCol) {
                             par.SetInt(2, "rn", c - oBindTable.Rng.c1 + 1, false, null);
-                            m_conn.localDba.InsertTable(tableName, par, null, null, null);
+                            localDba.InsertTable(tableName, par, null, null, null);
                         } else {
                             CLDBCommon.cESParams par2 = new CLDBCommon.cESParams();
                             par2.SetText(0, "kk", this.thisBook.kk, false, false, null);
                             par2.SetInt(1, "mark", 1, false, null);
                             par2.SetInt(2, "rn", r - oBindTable.Rng.r1 + 1, false, null);
                             par2.SetInt(3, "cn", c - oBindTable.Rng.c1 + 1, false, null);
-                            m_conn.localDba.InsertTable(tableName, par2, null, null, null);
+                            localDba.InsertTable(tableName, par2, null, null, null);
                         }
                     }
                 }
@@ -442,7 +442,7 @@ namespace EsWeb.Utility.ESWebCore {
                         break;
                 }
 
-                m_conn.localDba.UpdateTable(tableName, par3, pk, null, null, null);
+                localDba.UpdateTable(tableName, par3, pk, null, null, null);
             }
             //##5 获取绑定照片的id
             var oPhotoFld = oBarField.m_oFldIdBinds[10];
@@ -527,7 +527,7 @@ namespace EsWeb.Utility.ESWebCore {
                         // This adds rn or cn to the shared key, so the select and the update below
                         // target only that row. It also stays on the key for later binds.
                         pk.SetInt(1, oTargetTab.Style == CESEnum_TabStyle.byRow ? "rn" : "cn", pos);
-                        var moRs = m_conn.localDba.SelectTable(tableName, tabs[tableName], pk);
+                        var moRs = localDba.SelectTable(tableName, tabs[tableName], pk);
                         // A row is inserted only when none exists at that position. Existing rows
                         // are kept, unlike the barcode and card paths.
                         if (moRs.rowCount == 0) {
@@ -542,7 +542,7 @@ namespace EsWeb.Utility.ESWebCore {
                                 throw new Exception("交叉表暂未实现。");
                             }
 
-                            m_conn.localDba.InsertTable(tableName, par, null, null, null);
+                            localDba.InsertTable(tableName, par, null, null, null);
                         }
                     }
 
@@ -567,7 +567,7 @@ namespace EsWeb.Utility.ESWebCore {
                         default:
                             break;
                     }
-                    m_conn.localDba.UpdateTable(tableName, par3, pk, null, null, null);
+                    localDba.UpdateTable(tableName, par3, pk, null, null, null);
 
                 }
                 //##OCR项信息
@@ -633,7 +633,7 @@ namespace EsWeb.Utility.ESWebCore {
                             }
                         }
                     }
-                    m_conn.localDba.InsertTable(specTab.LocalName, par, null, null, null);
+                    localDba.InsertTable(specTab.LocalName, par, null, null, null);
                 }
             }
 

@@ -269,7 +269,7 @@ namespace EsWeb.Utility.ESWebCore
             // checkout.
             if (!thisBook.IsNew && !thisBook.EnableShareDoc)
             {
-                if (!esMgr_local.CheckoutState(thisBook.RcId, thisBook.WiId, m_conn.loginInfo.sesId, out isMine))
+                if (!esMgr_local.CheckoutState(thisBook.RcId, thisBook.WiId, m_conn.loginInfo.sesId, ref isMine))
                 {
                     errMsg = esMgr_local.ErrDescription;
                     return false;
@@ -301,7 +301,7 @@ namespace EsWeb.Utility.ESWebCore
             if (!saveTempWi && !thisBook.isWps)
             {
                 string sErrInfo = "";
-                oldFile = CreateRcFile(moTpRoot_old, rcFileName, true, out sErrInfo, "", cTmp);
+                oldFile = CreateRcFile(moTpRoot_old, rcFileName, true, ref sErrInfo, "", cTmp);
                 if (!string.IsNullOrEmpty(sErrInfo))
                 {
                     DeleteRcFile(rcFileName);
@@ -323,8 +323,8 @@ namespace EsWeb.Utility.ESWebCore
 
             string newRcId = "";
             string newKk = "";
-            if (!esMgr_local.CaseSave(thisBook.kk, thisBook.RtId, thisBook.RcId, out noStr, out savePrompt,
-                out openIds, out revOpenIds, out newKk, out newRcId, thisBook.IsNew, thisBook.WiId, thisBook.wftId,
+            if (!esMgr_local.CaseSave(thisBook.kk, thisBook.RtId, thisBook.RcId, ref noStr, ref savePrompt,
+                ref openIds, ref revOpenIds, ref newKk, ref newRcId, thisBook.IsNew, thisBook.WiId, thisBook.wftId,
                 thisBook.wftName, saveTempWi, userId, sSaveNfss, thisBook.bWiIsReadOnly, oldFile, location, false, dbAgent, updStack))
             {
                 // A failed save also removes the temporary record file, so the work directory is
@@ -656,7 +656,7 @@ namespace EsWeb.Utility.ESWebCore
             Boolean iscoi = false;
             // The record is marked open before it is read; a failure here stops the open before
             // any book state is built.
-            if (!esMgr_local.MarkOpen(rcId, wiId, IsReadOnly, out iscoi))
+            if (!esMgr_local.MarkOpen(rcId, wiId, IsReadOnly, ref iscoi))
             {
                 m_err = esMgr_local.ErrInfo;
                 return false;
@@ -727,7 +727,7 @@ namespace EsWeb.Utility.ESWebCore
 
             // Values passed from an earlier record or transfer parameters are merged here and may
             // add to the changed fields that later select open rules.
-            ProcTransData_(ref changedFlds, thisBook.RtId, lastKK, out isByPassr, TransPara);
+            ProcTransData_(ref changedFlds, thisBook.RtId, lastKK, ref isByPassr, TransPara);
             Dictionary<int, String> fldIdAndCoordinate = new Dictionary<int, string>();
             if (!thisBook.isWps)
             {
