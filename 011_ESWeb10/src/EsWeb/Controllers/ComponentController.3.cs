@@ -446,9 +446,7 @@ namespace EsWeb.Controllers
                     eltTable.ClassId = parent;
                     if (!elt.Add(ref eltTable)) EchoError(elt);
                     break;
-                case CESEnum_StdType.stdList:
                     break;
-                case CESEnum_StdType.stdList:
                     break;
                 // Barcodes use CheckExists and SaveAs, where the other types use CheckUnique and
                 // Add.
@@ -468,9 +466,7 @@ namespace EsWeb.Controllers
                     break;
                 case CESEnum_StdType.stdQry:
                     break;
-                case CESEnum_StdType.stdQry:
                     break;
-                case CESEnum_StdType.stdQry:
                     break;
                 case CESEnum_StdType.stdFormControl:
                     ESStdFormControlRepo fcr = new ESStdFormControlRepo();
@@ -593,9 +589,7 @@ namespace EsWeb.Controllers
                         // fixed length of 256, whatever dataLen was sent.
                         std.DataLen = 8;
                         break;
-                    case CESEnum_BaseType.esBaseTypeDate:
                         break;
-                    case CESEnum_BaseType.esBaseTypeNum:
                         break;
                     case CESEnum_BaseType.esBaseTypePic:
                     case CESEnum_BaseType.esBaseTypeLink:

@@ -226,7 +226,6 @@ namespace EsWeb.Controllers
 			switch (type)
 			{
 				case CESEnum_StdType.stdFormControl:
-				case CESEnum_StdType.stdFormControl:
 				case CESEnum_StdType.stdDynamic:
 				case CESEnum_StdType.stdOCR:
 					return GetListStd(type);
@@ -245,7 +244,6 @@ namespace EsWeb.Controllers
 					break;
 				case CESEnum_StdType.std2dBarcode:
 					return GetListStdBarCode(parent);
-				case CESEnum_StdType.stdFormControl:
 					return GetListStdFormControl(parent);
 			}
 			return GetListStd(CESEnum_StdType.stdInfoCollection);

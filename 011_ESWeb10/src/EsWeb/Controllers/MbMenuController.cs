@@ -431,7 +431,6 @@ namespace EsWeb.Controllers
                         }
                         #endregion
                         break;
-                    case MbRangeType.DataList:
                         #region
 
                         var rl = rlRepo.GetOne(range.MRId);

@@ -261,7 +261,7 @@ namespace EsWeb.Controllers
             {
                 case CESEnum_BaseType.esBaseTypeNum: return 1;
                 case CESEnum_BaseType.esBaseTypeString: return 2;
-                case CESEnum_BaseType.esBaseTypeNum: return 3;
+                return 3;
                 default: return 2;
             }
         }

@@ -595,11 +595,9 @@ namespace EsWeb.Controllers
                     break;
                 case CESEnum_AutoTaskType.AppSync:
                     break;
-                case CESEnum_AutoTaskType.AppSync:
                     break;
                 case CESEnum_AutoTaskType.TmpRmd:
                     break;
-                case CESEnum_AutoTaskType.AppSync:
                     break;
                 case CESEnum_AutoTaskType.RepairData:
                     cTmpRmdRepo cTmpRmdRepo = new cTmpRmdRepo();
@@ -652,7 +650,6 @@ namespace EsWeb.Controllers
                         EchoError(book.errNumber(), book.errDesc());
                     }
                     break;
-                case CESEnum_AutoTaskType.RepairData:
 
                     ESRepairDataTaskRepo RepairDataTaskRepo = new ESRepairDataTaskRepo();
                     RepairDataTaskRepo.Connect(st);

@@ -124,16 +124,12 @@ namespace EsWeb.Controllers
                             case CESEnum_objType.objQry:
                                 sObjType = mRm.GetString("R84047");
                                 break;
-                            case CESEnum_objType.objRt:
                                 sObjType = mRm.GetString("R84144");
                                 break;
-                            case CESEnum_objType.objQry:
                                 sObjType = mRm.GetString("R84145");
                                 break;
-                            case CESEnum_objType.objQry:
                                 sObjType = mRm.GetString("R84146");
                                 break;
-                            case CESEnum_objType.objRt:
                                 sObjType = mRm.GetString("R84203");
                                 break;
                             default:

@@ -25,7 +25,6 @@ namespace EsWeb.Controllers
             switch (ruleType)
             {
                 case Enum_RuleType.eRuleQry:
-                case Enum_RuleType.eRuleQry:
                     var rule = ConvertHelper.ToJsonObj<cRuleQry>(HttpUtility.UrlDecode(Request["rule"]));
                     // Table names and table ids are both joined in the order of tabs, so the nth
                     // name and the nth id refer to the same table.
@@ -67,9 +66,7 @@ namespace EsWeb.Controllers
 
                     ruleDelDetail.MakeDesc();
                     return ruleDelDetail.RuleDesc;
-                case Enum_RuleType.eRuleQry:
                 case Enum_RuleType.eRuleUser:
-                case Enum_RuleType.eRuleUpd:
                     var ruleInsDt = ConvertHelper.ToJsonObj<cRuleInsDT>(HttpUtility.UrlDecode(Request["rule"]));
                     ruleInsDt.SetManner.MakeDesc();
 
@@ -81,8 +78,6 @@ namespace EsWeb.Controllers
 
 
                     return ruleDelCase.RuleDesc;
-                case Enum_RuleType.eRuleQry:
-                case Enum_RuleType.eRuleNewCase:
                     break;
                 case Enum_RuleType.eRuleNewWord:
                     var ruleNewWord = ConvertHelper.ToJsonObj<cRuleNewWord>(HttpUtility.UrlDecode(Request["rule"]));
@@ -354,7 +349,6 @@ namespace EsWeb.Controllers
                     return Api(new { RuleUpd = ruleDelDetail, RuleList = new List<object>(), tmp = tmp, dtRuleNow = rts, Tasks = wftask, SetManner = new object(), NoWf = dataTabDel != null && !tableRepoDel.AllTmpsNotHasWf(dataTabDel.Name) });
                 case Enum_RuleType.eRuleQry:
                 case Enum_RuleType.eRuleUser:
-                case Enum_RuleType.eRuleUpd:
                 case Enum_RuleType.eRuleProcedureQry:
                     var ruleInsDtRepo = new cRuleInsDTRepo();
                     ruleInsDtRepo.Connect(thisConn.m_stateForEsCore3);
@@ -435,9 +429,6 @@ namespace EsWeb.Controllers
                             EchoError(ruleDelCaseRepo);
                     }
                     return Api(new { RuleUpd = ruleDelCase, RuleList = new List<object>(), tmp = tmp, dtRuleNow = rts, Tasks = wftask, SetManner = new object() });
-                case Enum_RuleType.eRuleQry:
-                case Enum_RuleType.eRuleQry:
-                case Enum_RuleType.eRuleNewCase:
                     break;
                 case Enum_RuleType.eRuleNewWord:
                     var ruleNewWordRepo = new cRuleNewWordRepo();

@@ -307,7 +307,6 @@ namespace EsWeb.Controllers
                 case Enum_RuleType.eRuleMail:
                 case Enum_RuleType.eRuleMessage:
                 case Enum_RuleType.eRuleQry:
-                case Enum_RuleType.eRuleQry:
                     {
                         #region 公式方式：系统操作, 保存设定的公式设计方式(Enum_RuleType.eRuleMail/RuleSendMsg/RuleFormPrint/XyPrint)
                         // Email, message and both print types share one rule class and repository
@@ -462,24 +461,19 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.eRuleDelCase:
-                case Enum_RuleType.eRuleDelCase:
                 case Enum_RuleType.eRuleNewWord:
                     {
 
                         break;
                     }
-                case Enum_RuleType.eRuleNewWord:
                     {
 
                         break;
                     }
-                case Enum_RuleType.eRuleQry:
                     {
 
                         break;
                     }
-                case Enum_RuleType.eRuleNewWord:
                     {
                         #region 公式方式：添加信纸, 保存设定的公式设计方式(Enum_RuleType.eRuleNewWord)
                         // Same flow as the new-form case: the fill assignments are replaced and
@@ -536,11 +530,9 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
                     }
-                case Enum_RuleType.eRuleNewWord:
                     {
                         break;
                     }
-                case Enum_RuleType.eRuleNewWord:
                     {
 
                         break;

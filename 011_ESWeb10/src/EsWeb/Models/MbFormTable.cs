@@ -164,14 +164,11 @@ namespace EsWeb.Models
             {
                 case CESEnum_BaseType.esBaseTypeNum:
                     return CLDBCommon.ESDataTypes.BIGINT;
-                case CESEnum_BaseType.esBaseTypeNum:
-                case CESEnum_BaseType.esBaseTypeNum:
                     return CLDBCommon.ESDataTypes.Number;
                 case CESEnum_BaseType.esBaseTypeDate:
                     return CLDBCommon.ESDataTypes.DATE;
                 case CESEnum_BaseType.esBaseTypeString:
                     break;
-                case CESEnum_BaseType.esBaseTypeNum:
                     break;
                 case CESEnum_BaseType.esBaseTypeNText:
                     break;
@@ -326,7 +323,6 @@ namespace EsWeb.Models
                         DateTime date = Convert.ToDateTime(value);
                         switch (m_oTable.Flds(fldName).TimeFmt)
                         {
-                            case CESEnum_TimeFmt.DateTime:
                             case CESEnum_TimeFmt.DateTime:
                                 // Date fields are reformatted for display. For example, 2020-01-05
                                 // 14:03:00 with FullTime becomes "2020-01-05" plus the current

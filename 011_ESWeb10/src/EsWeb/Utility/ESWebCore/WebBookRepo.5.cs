@@ -523,7 +523,6 @@ namespace EsWeb.Utility.ESWebCore
                                 ProcCellInTab_setAtt_(sh, r1, c1, oFNode, "00", "");
                             }
                             break;
-                        case CESEnum_TabStyle.byCol:
 
                             // For record tables every row (or column) of the range gets the field,
                             // with expansion marks; only the first one is flagged firstRow so that
@@ -759,7 +758,6 @@ namespace EsWeb.Utility.ESWebCore
                 case CESEnum_StdType.stdOCR:
                     tdStyle = editStyle.tree;
                     break;
-                case CESEnum_StdType.stdOCR:
                     tdStyle = editStyle.list;
                     break;
                 case CESEnum_StdType.stdDynamic:
@@ -767,7 +765,6 @@ namespace EsWeb.Utility.ESWebCore
                     break;
                 case CESEnum_StdType.unknown:
                     break;
-                case CESEnum_StdType.std2dBarcode:
                     tdStyle = editStyle.k2dBarcodeUseTypeDecode; //2013-7-23 19:19:39 
                     // Only the first standard in the list decides between the decode and encode
                     // barcode styles.
@@ -785,7 +782,6 @@ namespace EsWeb.Utility.ESWebCore
                 case CESEnum_StdType.stdSignature: //签名栏 
                     tdStyle = editStyle.sign; //签名栏
                     break;
-                case CESEnum_StdType.stdOCR:
                     break;
                 case CESEnum_StdType.stdFormControl: //增强控件
                     tdStyle = editStyle.formControl;

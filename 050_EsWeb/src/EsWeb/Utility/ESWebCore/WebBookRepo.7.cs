@@ -197,7 +197,6 @@ namespace EsWeb.Utility.ESWebCore
                     case CESEnum_TabStyle.cross:
                         c2 = Util.GetAttributeInt(ndFd, "c2", 0);
                         break;
-                    case CESEnum_TabStyle.byRow:
                         switch (Util.GetAttributeInt(ndFd, "hm", 0))//根据填入数据的方式判断取值.统一：行-r1,列-c1.
                         {
                             case 0:
