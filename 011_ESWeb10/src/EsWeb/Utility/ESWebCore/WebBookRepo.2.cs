@@ -106,7 +106,7 @@ namespace EsWeb.Utility.ESWebCore
                 Rules.GetOpenDoRule_(ref m_oRuleQrys, thisBook, tabsNode, ref qFldIds, last_rc);
                 if (qFldIds.Length > 0)
                 {
-                    ApplyRules(thisBook.Visible ? "PageLoad" : "autofilling", new List<string>(qFldIds.Split(',')));
+                    ApplyRules(thisBook.Visible ? "PageLoad" : "autofilling", new List<string>(qFldIds.Split(',')), null);
                 }
             }
             else

@@ -770,7 +770,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     // Open rules run as a page load when the book is visible and as autofilling
                     // when it is not.
-                    ApplyRules(thisBook.Visible ? "PageLoad" : "autofilling", new List<String>(OpenRules.Split(',')));
+                    ApplyRules(thisBook.Visible ? "PageLoad" : "autofilling", new List<String>(OpenRules.Split(',')), null);
                 }
                
             }

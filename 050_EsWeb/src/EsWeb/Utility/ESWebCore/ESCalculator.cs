@@ -159,28 +159,44 @@ namespace EsWeb.Utility.ESWebCore
         }
 
         /// <summary>
-        /// The formula that a filled copy of f has at (sh, r, c): f moved by the copy's offset, each parameter range
-        /// with it but for bounds written absolute ($ in the parameter's address).
+        /// The formula that a rule writes into cell (sh, r, c) as text ("=A1+SUM(B2:C3)"): each cell or range
+        /// reference of the sheet ($ marks an absolute bound) becomes a parameter of the formula, read where it stands.
         /// </summary>
-        public ESWebFormula InsertFormula(ESWebFormula f, int sh, int r, int c)
+        public ESWebFormula InsertFormula(string formula, int sh, int r, int c)
         {
-            if (f == null) return null;
-            int dr = r - f.r, dc = c - f.c;
-            var x = new ESWebFormula { id = joinId(sh, r, c), txt = f.txt, txt1 = f.txt1, t = f.t, i = f.i, sh = sh, r = r, c = c, deep = f.deep };
+            if (string.IsNullOrEmpty(formula) || !formula.StartsWith("=")) return null;
+            var f = new ESWebFormula { id = joinId(sh, r, c), txt = formula, sh = sh, r = r, c = c };
+            var refs = new Regex(@"(?<![A-Za-z0-9_""!])(\$?)([A-Z]{1,3})(\$?)(\d+)(?::(\$?)([A-Z]{1,3})(\$?)(\d+))?(?![A-Za-z0-9_(])");
+            f.txt1 = refs.Replace(formula.Substring(1), m =>
+            {
+                var pa = new ESWebFormulaPa { sh = sh, i = f.pas.Count + 1, id = f.id, txt = "__P" + (f.pas.Count + 1) + "__" };
+                pa.c1_pa = m.Groups[1].Value + m.Groups[2].Value;
+                pa.r1_pa = m.Groups[3].Value + m.Groups[4].Value;
+                pa.c2_pa = m.Groups[6].Success ? m.Groups[5].Value + m.Groups[6].Value : pa.c1_pa;
+                pa.r2_pa = m.Groups[8].Success ? m.Groups[7].Value + m.Groups[8].Value : pa.r1_pa;
+                pa.c1_pc = ColumnNo(pa.c1_pa);
+                pa.c2_pc = ColumnNo(pa.c2_pa);
+                pa.r1_pc = int.Parse(pa.r1_pa.TrimStart('$'));
+                pa.r2_pc = int.Parse(pa.r2_pa.TrimStart('$'));
+                f.pas.Add(pa);
+                return pa.txt;
+            });
+            // Evaluated after the formulas it reads (doCalculate orders by depth).
             foreach (var pa in f.pas)
-                x.pas.Add(new ESWebFormulaPa
-                {
-                    t = pa.t, sh = pa.sh, i = pa.i, id = x.id, txt = pa.txt,
-                    r1_pa = pa.r1_pa, c1_pa = pa.c1_pa, r2_pa = pa.r2_pa, c2_pa = pa.c2_pa,
-                    r1_pc = Moved(pa.r1_pc, pa.r1_pa, dr), r2_pc = Moved(pa.r2_pc, pa.r2_pa, dr),
-                    c1_pc = Moved(pa.c1_pc, pa.c1_pa, dc), c2_pc = Moved(pa.c2_pc, pa.c2_pa, dc),
-                });
-            return x;
+                for (var pr = pa.r1_pc; pr <= pa.r2_pc; pr++)
+                    for (var pc = pa.c1_pc; pc <= pa.c2_pc; pc++)
+                    {
+                        ESWebFormula read;
+                        if (m_hAllFormula.TryGetValue(joinId(sh, pr, pc), out read)) f.deep = Math.Max(f.deep, read.deep + 1);
+                    }
+            return f;
         }
 
-        private static int Moved(int pos, string address, int offset)
+        private static int ColumnNo(string letters)
         {
-            return (address ?? "").StartsWith("$") ? pos : pos + offset;
+            int n = 0;
+            foreach (var ch in letters.TrimStart('$')) n = n * 26 + (ch - 'A' + 1);
+            return n;
         }
 
         /// <summary>Applies the conditional formats of each cell of hCellAppFmtCondition (calFormatConditions).</summary>
