@@ -53,7 +53,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 int tpK = Util.GetAttributeInt(shNode, "s", 0); //1 区域  2 行表 3 列表 4三维
 
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.e3D)
+                if (tpK == (int)CESEnum_TabStyle.cross)
                 {
                     XmlNode df = shNode.SelectSingleNode("f[@hm=1]"); //zPos attr
                     // rn1 and rn2 are the row count of the hm=1 header and the column count of the
@@ -65,7 +65,7 @@ namespace EsWeb.Utility.ESWebCore
                     Util.SetAttribute(transSh, "rn2", Util.GetAttributeInt(df, "c2", 0) - Util.GetAttributeInt(df, "c1", 0) + 1);
                 }
 
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eSheetArea) //直接取区域
+                if (tpK == (int)CESEnum_TabStyle.simple) //直接取区域
                 {
                     //保证下面有节点,在转化到客户端上时引用的次序才是正确的
                     if (transSh.ChildNodes.Count == 0)
@@ -134,13 +134,13 @@ namespace EsWeb.Utility.ESWebCore
                 }
 
 
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable || tpK == (int)EsWeb.Utility.Enum.edEditArea.eColTable) //直接取区域的行列, 在转化到客户端
+                if (tpK == (int)CESEnum_TabStyle.byRow || tpK == (int)CESEnum_TabStyle.byCol) //直接取区域的行列, 在转化到客户端
                 {
                     int r1 = Util.GetAttributeInt(shNode, "r1", 0);
                     int c1 = Util.GetAttributeInt(shNode, "c1", 0);
                     int rNoId = 0; //加1的一个值
                     bool isU = true; //判断为空行
-                    int rCount = tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable ? Util.GetAttributeInt(shNode, "r2", 0) - r1 + 1 : Util.GetAttributeInt(shNode, "c2", 0) - c1 + 1;
+                    int rCount = tpK == (int)CESEnum_TabStyle.byRow ? Util.GetAttributeInt(shNode, "r2", 0) - r1 + 1 : Util.GetAttributeInt(shNode, "c2", 0) - c1 + 1;
                     for (int sL = 0; sL < rCount; sL++)
                     {
                         isU = true;
@@ -161,13 +161,13 @@ namespace EsWeb.Utility.ESWebCore
 
                         int aRow = 0;
                         int aCol = 0;
-                        if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable)
+                        if (tpK == (int)CESEnum_TabStyle.byRow)
                             aRow = r1 + sL;
                         else aCol = c1 + sL;
                         foreach (XmlNode c in shNode.ChildNodes) //明确一个孩子节点才产生一个的列,
                         {
                             string cName = Util.GetAttribute(c, "i");
-                            if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable)
+                            if (tpK == (int)CESEnum_TabStyle.byRow)
                                 aCol = Util.GetAttributeInt(c, "c1", 0);
                             else
                                 aRow = Util.GetAttributeInt(c, "r1", 0);
@@ -276,7 +276,7 @@ namespace EsWeb.Utility.ESWebCore
                 }
 
                 //二维表的打印应该按区域打印
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.e3D)
+                if (tpK == (int)CESEnum_TabStyle.cross)
                 {
                     string reV = "";
                     string reTxt = "";

@@ -201,14 +201,14 @@ namespace EsWeb.Utility.ESWebCore
 
             for (int i = 0; i < rows; i++)
             {
-                var rsH = shInfo.rowsHeight.Find(x => x.row == i);
+                var rsH = shInfo.rowsHeight.Find(x => x.r1 <= i && x.r2 >= i);
                 // Rows with no explicit height use the sheet default. Heights are rounded up to
                 // whole pixels so the summed bitmap size fits every cell.
                 rowHeights.Add(i, rsH != null ? (int)Math.Ceiling(rsH.height) : (int)Math.Ceiling(shInfo.rowHeight));
             }
             for (int i = 0; i < cols; i++)
             {
-                var rsC = shInfo.colsWidth.Find(x => x.col == i);
+                var rsC = shInfo.colsWidth.Find(x => x.c1 <= i && x.c2 >= i);
                 colWidths.Add(i, rsC != null ? (int)Math.Ceiling(rsC.width) : (int)Math.Ceiling(shInfo.colWidth));
             }
 

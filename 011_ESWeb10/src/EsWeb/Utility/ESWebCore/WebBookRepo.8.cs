@@ -547,7 +547,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 // Rows without their own height use the sheet default. Columns use the same rule
                 // below.
-                var rh = sheet.rowsHeight.Where(u => u.r == i).FirstOrDefault();
+                var rh = sheet.rowsHeight.Where(u => u.r1 <= i && u.r2 >= i).FirstOrDefault();
                 if (rh == null)
                 {
                     h += sheet.rowHeight;
@@ -560,7 +560,7 @@ namespace EsWeb.Utility.ESWebCore
 
             for (int i = c1; i <= c2; i++)
             {
-                var cw = sheet.colsWidth.Where(u => u.c == i).FirstOrDefault();
+                var cw = sheet.colsWidth.Where(u => u.c1 <= i && u.c2 >= i).FirstOrDefault();
                 if (cw == null)
                 {
                     w += sheet.colWidth;
