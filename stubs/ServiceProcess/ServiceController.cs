@@ -4,6 +4,7 @@
 // and Stop take effect at once. A service that was never started or stopped here is installed when
 // the service database names it, as on Windows: a key of its name under
 // HKLM\SYSTEM\CurrentControlSet\Services (Mono's registry); any other makes Status throw.
+// EsWeb's Service (ESSysAdmin) finds and stops one too.
 using System;
 using System.Collections.Generic;
 
@@ -33,6 +34,12 @@ namespace System.ServiceProcess
         public string ServiceName
         {
             get { return serviceName; }
+        }
+
+        /// <summary>A service can be stopped while it runs.</summary>
+        public bool CanStop
+        {
+            get { return Status == ServiceControllerStatus.Running; }
         }
 
         /// <summary>The services this process has started or stopped.</summary>

@@ -9,25 +9,16 @@ using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using CLDBCommon;
-using ESCal3Lib;
-using ESCalCln10Lib;
-using ESBasic.Security;
-using Interop.CoESDBWrapperLib;
 using ESBasic;
-using ESBasic.Helpers;
 using System.Data.SqlClient;
-using ESBarcodeLib;
 using System.Xml;
 using NPOI.XWPF.UserModel;
 using NPOI.OpenXmlFormats.Dml.WordProcessing;
 using NPOI.OpenXmlFormats.Dml;
-using ESCalCln10Test_new.MdlL;
-using ESBasic.Owner;
 using StackExchange.Redis;
 using NPOI.XSSF.UserModel;
 using NPOI.HSSF.UserModel;
 using EsWeb.Models;
-using ESRule3Lib;
 
 namespace EsWeb.Controllers
 {
@@ -57,7 +48,7 @@ namespace EsWeb.Controllers
             string sort = "", int order = 0, string grp = "", string filter = "", string kw = "", string likeFlds = "", string globalFilter = "")
         {
             ESRtTables tabs = (!isWord ? GetTmpTables(rtId, 0) : GetWordTmpTables(rtId));
-            var isAdmin = HasAuth(rtId, Enum_TmpAcl.Design);
+            var isAdmin = HasAuth(rtId, Enum_TmpAcl.eAciDgn);
             bool thumbShowInGrid = false;
             bool mouseEnterShowPic = false;
             bool showRelDocMark = false;
@@ -107,7 +98,7 @@ namespace EsWeb.Controllers
                 thumbShowInGrid = ttProperties.ThumbShowInGrid;
                 mouseEnterShowPic = ttProperties.MouseEnterShowPic;
                 showRelDocMark = ttProperties.ShowRelDocMark;
-                customOrder = (ttProperties.CustomOrd && tabs.First().Style == CESEnum_TabStyle.Style_List);
+                customOrder = (ttProperties.CustomOrd && tabs.First().Style == CESEnum_TabStyle.byRow);
 
                 result = result.Mixin(new
                 {
@@ -134,7 +125,7 @@ namespace EsWeb.Controllers
             }
 
 
-            if (!HasAuth(rtId, Enum_TmpAcl.Select) && !isWord) 
+            if (!HasAuth(rtId, Enum_TmpAcl.eAciR) && !isWord) 
                 return Api(result);
             if (tabs.Count == 0) 
                 return Api(result);
@@ -159,7 +150,7 @@ namespace EsWeb.Controllers
 
             var showField = Util.GetShowField(thisConn.m_oUserOption, "report", ((tabs.AllowSysCol) ? rtId : ""));
 
-            var cross = (tabs.First().Style == CESEnum_TabStyle.Style_Cross && tabs.First().ShowType == CESEnum_CrossTabShowType.Report);
+            var cross = (tabs.First().Style == CESEnum_TabStyle.cross && tabs.First().ShowType == CESEnum_CrossTabShowType.ByDataCount);
             if (cross) size = 0;
 
             var resDS = getData.GetData(rtId, tabs, tabs.First().Name, ref pgIdx, ref shf, thisConn.m_oUserOption,
@@ -214,7 +205,7 @@ namespace EsWeb.Controllers
             if (tabId != 0)
             {
                 var tab = tables.Where(t => t.Id == tabId).FirstOrDefault();
-                var cross = (tab.Style == CESEnum_TabStyle.Style_Cross && tab.ShowType == CESEnum_CrossTabShowType.Report);
+                var cross = (tab.Style == CESEnum_TabStyle.cross && tab.ShowType == CESEnum_CrossTabShowType.ByDataCount);
                 if (cross) size = 0;
                 var resDS = getData.GetData(tab, ref pgIdx, ref shf, rcId, wiId, size, page,
                     cross ? "" : sort, (CESEnum_OrdType)(cross ? 0 : order), "", kw.ToKeywordFilter(), "", tables, thisConn.m_oUserOption, st.loginInfo.userId, false);

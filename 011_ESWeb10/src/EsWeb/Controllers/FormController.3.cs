@@ -18,8 +18,6 @@ using NPOI.SS.UserModel;
 using NPOI.SS.Util;
 using EsWeb.Models;
 using EsWeb.Utility;
-using ESBasic.Helpers;
-using ESCML;
 
 namespace EsWeb.Controllers
 {
@@ -41,7 +39,7 @@ namespace EsWeb.Controllers
 			foreach (var it in data)
 			{
 				// An unknown tid or fid leaves tab or fld null, and the next lines then throw.
-				var tab = tabs.Where(t => t.Id == ConvertHelper.ToInt(it["tid"])).FirstOrDefault();
+				var tab = tabs.Where(t => t.Id == ConvertHelper.ToInt32(it["tid"])).FirstOrDefault();
 				var fld = tab.Flds.Where(f => f.Id == int.Parse(it["fid"])).FirstOrDefault();
 				var node = doc.CreateElement("cond");
 				node.SetAttribute("rttId", it["tid"]);
@@ -63,14 +61,14 @@ namespace EsWeb.Controllers
 				// Date bounds are normalised to short dates. Between extends v2 to 23:59:59 so the
 				// end day is included, and an invalid date falls back to today.
 				if (fld.Type == (int)ESEnum_DataType.Tm)
-					if (dataOp == CESEnum_CompOp.Between || (int)dataOp <= 6 && (itemData == "" || itemData == "0"))
+					if (dataOp == CESEnum_CompOp.opBetween || (int)dataOp <= 6 && (itemData == "" || itemData == "0"))
 					{
-						if (dataOp == CESEnum_CompOp.Between)
+						if (dataOp == CESEnum_CompOp.opBetween)
 						{
 							v1 = Pubfunc.IsDate(v1) ? ConvertHelper.ToDateTime(v1).ToShortDateString() : DateTime.Now.ToShortDateString();
 						}
 
-						v2 = (Pubfunc.IsDate(v2) ? ConvertHelper.ToDateTime(v2) : DateTime.Now).ToShortDateString() + (dataOp == CESEnum_CompOp.Between ? " 23:59:59" : "");
+						v2 = (Pubfunc.IsDate(v2) ? ConvertHelper.ToDateTime(v2) : DateTime.Now).ToShortDateString() + (dataOp == CESEnum_CompOp.opBetween ? " 23:59:59" : "");
 					}
 
 				node.SetAttribute("v1", v1);
@@ -162,9 +160,9 @@ namespace EsWeb.Controllers
 
 		public ApiResult GetDataList(string id, CESEnum_objType type, int page = 1, int size = 0)
 		{
-			if (type == CESEnum_objType.报告)
+			if (type == CESEnum_objType.objUnknown)
 				return GetData(id, false, 0, page, size);
-			else if (type == CESEnum_objType.查看)
+			else if (type == CESEnum_objType.objQry)
 				return QryData(int.Parse(id), page, 0);
 			else
 				return Api();
@@ -173,7 +171,7 @@ namespace EsWeb.Controllers
 		public ApiResult GetExportNameFlds(string rtId)
 		{
 			var tabs = GetRtTables(rtId);
-			var tab = tabs.Find(t => t.Id == ConvertHelper.ToInt(rtId));
+			var tab = tabs.Find(t => t.Id == ConvertHelper.ToInt32(rtId));
 			if (tab != null)
 			{
 				var flds = tab.Fields.Where(f => f.Type == (int)ESEnum_DataType.Txt).Select(f => new
@@ -197,7 +195,7 @@ namespace EsWeb.Controllers
 
 		//导出数据清单(异步)
 		[System.Web.Mvc.ActionName("ExportAsync")]
-		public ApiResult ExportAsync(string rtId, int type = 1, bool isAll = false, List<string> names = null, List<string> ids = null, string sort = "", int order = 0, string grp = "", string filter = "", string kw = "", bool protect = false, bool subdir = false, bool attach = false, string picLinkFlds = "", bool sysCol = false, bool isTodo = false, bool isDone = false, int wftId = 0, CESEnum_ExportFileType exportFileType = CESEnum_ExportFileType.Excel, bool unzip = false, string globalFilter = "")
+		public ApiResult ExportAsync(string rtId, int type = 1, bool isAll = false, List<string> names = null, List<string> ids = null, string sort = "", int order = 0, string grp = "", string filter = "", string kw = "", bool protect = false, bool subdir = false, bool attach = false, string picLinkFlds = "", bool sysCol = false, bool isTodo = false, bool isDone = false, int wftId = 0, CESEnum_ExportFileType exportFileType = CESEnum_ExportFileType.WordOrExcelOnly, bool unzip = false, string globalFilter = "")
 		{
 			// The download token combines the session id, the current tick count and a random
 			// number below 1000; it keys both the placeholder entry and the finished file in
@@ -218,7 +216,7 @@ namespace EsWeb.Controllers
 					switch (type)
 					{
 						case 1:
-							if (exportFileType == CESEnum_ExportFileType.Excel)
+							if (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
 							{
 								ms = CreateListFileForExport(rtId, Util.Md5(token), isAll, sort, order, grp, filter, kw, ids, attach, sysCol, isTodo: isTodo, isDone: isDone, wftId: wftId, globalFilter: globalFilter);
 							}
@@ -229,7 +227,7 @@ namespace EsWeb.Controllers
 					// The HTML path only runs when the export produced content. If UnSignFile
 					// returns a path, the stream is replaced by that file's contents and the file
 					// is deleted.
-					if (exportFileType == CESEnum_ExportFileType.HTML && ms != null && ms.Length > 0)
+					if (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly && ms != null && ms.Length > 0)
 					{
 						var tmpDir = Path.GetFullPath(Util.SesWorkDir(st) + Path.DirectorySeparatorChar + "temp" +
 													  DateTime.Now.Ticks);
@@ -242,7 +240,7 @@ namespace EsWeb.Controllers
 						{
 							ms.Close();
 							ms = CTFunctions.MemoryStreamFromFile(unSignZip);
-							File.Delete(unSignZip);
+							System.IO.File.Delete(unSignZip);
 						}
 
 						// With unzip, the HTML preview is written to a fixed htmlExport.zip under
@@ -277,9 +275,9 @@ namespace EsWeb.Controllers
 						}
 					}
 
-					if(exportFileType == CESEnum_ExportFileType.Excel || exportFileType == CESEnum_ExportFileType.HTML)
+					if(exportFileType == CESEnum_ExportFileType.WordOrExcelOnly || exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
 					{
-						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.Excel ? ".xlsx" : ".zip");
+						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly ? ".xlsx" : ".zip");
 						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
 					}
 					else
@@ -448,7 +446,7 @@ namespace EsWeb.Controllers
 								int pk = FindPk(dt.Columns);
 								for (int k = 0; k < valueTable.Rows.Count; k++)
 								{
-									var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
+									var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
 									var dic = new Dictionary<string, string>();
 									// An empty ids string is passed when dt has no rows.
 									var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
@@ -520,7 +518,7 @@ namespace EsWeb.Controllers
 									int Pk = FindPk(dt.Columns);
 									for (int k = 0; k < valueTable.Rows.Count; k++)
 									{
-										var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
+										var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
 										var dic = new Dictionary<string, string>();
 										var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
 										if (rtType == 0)
@@ -648,8 +646,8 @@ namespace EsWeb.Controllers
 			if (sysCol)
 			{
 				exportSysCol.Add("_rcid");
-				if (rt.Style != CESEnum_TabStyle.未指定) exportSysCol.Add("_rn");
-				if (rt.Style == CESEnum_TabStyle.母子型) exportSysCol.Add("_cn");
+				if (rt.Style != CESEnum_TabStyle.unknown) exportSysCol.Add("_rn");
+				if (rt.Style == CESEnum_TabStyle.byRow) exportSysCol.Add("_cn");
 			}
 
 			var impSetHidden = hiddencols.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
@@ -676,7 +674,7 @@ namespace EsWeb.Controllers
 				ds.Tables.Add(dt);
 			}
 
-			DBHelper.LogAction(st, Util.GetString(mRm, "R83281", "导出数据清单"), Util.GetString(mRm, "R83281", "导出数据清单"), rtId, "", "", CESEnum_LogType.操作);
+			DBHelper.LogAction(st, Util.GetString(mRm, "R83281", "导出数据清单"), Util.GetString(mRm, "R83281", "导出数据清单"), rtId, "", "", CESEnum_LogType.UserOperation);
 
 			MemoryStream f = EsWeb.Utility.ExportUtil.Export2Excel(ds);
 			if (attach)
@@ -710,7 +708,7 @@ namespace EsWeb.Controllers
 		{
 			// Columns whose names parse as field ids of picture-style fields. Names that are not
 			// numbers give 0 and normally match no field.
-			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false) != null && ConvertHelper.ToInt(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false).Style) == (int)CESEnum_ControlType.图片).Select(c => c.ColumnName);
+			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.图片).Select(c => c.ColumnName);
 			List<string> picIds = new List<string>();
 			if (picFlds.Count() > 0)
 			{
@@ -727,7 +725,7 @@ namespace EsWeb.Controllers
 			}
 
 			//连接字段
-			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false) != null && ConvertHelper.ToInt(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt(c.ColumnName), false).Style) == (int)CESEnum_ControlType.关联).Select(c => c.ColumnName);
+			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.关联).Select(c => c.ColumnName);
 			List<string> laIds = new List<string>();
 			if (laFlds.Count() > 0)
 			{
@@ -759,7 +757,7 @@ namespace EsWeb.Controllers
 				{
 					Dictionary<string, string> pics;
 					if (fileNameOnly)
-						pics = c.GetPicLinkFileName(CESEnum_PicOrLink.图片, string.Join(",", picIds.Distinct()));
+						pics = c.GetPicLinkFileName(CESEnum_PicOrLink.ePic, string.Join(",", picIds.Distinct()));
 					else
 						pics = c.GetPicsToLocal(string.Join(",", picIds.Distinct()), dir, false);
 
@@ -793,7 +791,7 @@ namespace EsWeb.Controllers
 					var pts = new Dictionary<string, string>();
 					Dictionary<string, string> laks;
 					if (fileNameOnly)
-						laks = c.GetPicLinkFileName(CESEnum_PicOrLink.连接, string.Join(",", laIds.Distinct()));
+						laks = c.GetPicLinkFileName(CESEnum_PicOrLink.eLink, string.Join(",", laIds.Distinct()));
 					else
 						laks = c.GetLinksToLocal(string.Join(",", laIds.Distinct()), dir, pts);
 

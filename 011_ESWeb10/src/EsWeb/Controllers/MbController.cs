@@ -10,9 +10,6 @@ using System.Threading;
 
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Helpers;
-using ESCal3_x64;
-using ESCalCln10_x64;
 using BribeNex;
 
 using EsWeb.Utility;
@@ -21,7 +18,7 @@ using EsWeb.Models;
 namespace EsWeb.Controllers
 {
     [Auth]
-    public class MbController : iESWebBaseApiController
+    public class MbController : BaseApiController
     {
         #region 工作和待办
         /// <summary>
@@ -221,7 +218,7 @@ namespace EsWeb.Controllers
             {
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(st, "", "");
-                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.id, false, false);
+                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
                 if (tmp != null)
                 {
                     forbiddenSearch = tmp.Prop.ForbiddenSearch;
@@ -339,7 +336,7 @@ namespace EsWeb.Controllers
             {
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(st, "", "");
-                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.id, false, false);
+                cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esById, false, false);
                 if (tmp != null)
                 {
                     forbiddenSearch = tmp.Prop.ForbiddenSearch;
@@ -370,7 +367,7 @@ namespace EsWeb.Controllers
             List<object> rtnFlds = new List<object>();
 
             MbScenarioRepository msrepo = new MbScenarioRepository(st);
-            MbScenario ms = msrepo.GetOne(rtId, Enum_ScenarioType.mbWfSet, dealer.TaskId);
+            MbScenario ms = msrepo.GetOne(rtId, Enum_ScenarioType.WorkFlow, dealer.TaskId);
 
             ESRtTableRepo rtRepo = new ESRtTableRepo();
             rtRepo.Connect(st, "", "");
@@ -418,7 +415,7 @@ namespace EsWeb.Controllers
                         }
                         // Local-day timestamps are reformatted to a yyyy-MM-dd date, because the
                         // front-end to-do script cannot parse the extended date type.
-                        if (rtFld.SpecialBaseType == CESEnum_SpecialBaseType.timestampoflocalday && !string.IsNullOrWhiteSpace(value))
+                        if (rtFld.SpecialBaseType == CESEnum_SpecialBaseType.dateortime && !string.IsNullOrWhiteSpace(value))
                         {
                             //前端待办处理javascript无法解析DateTimeExtend,
                             DateTime dt = DateTime.Parse(value);
@@ -1056,7 +1053,7 @@ namespace EsWeb.Controllers
             // icon values pass through unchanged.
             if (!string.IsNullOrWhiteSpace(f.Icon) && f.Icon.Contains(Path.DirectorySeparatorChar + "chart" + Path.DirectorySeparatorChar))
             {
-                f.Icon = ServerFilePathToUrl(f.Icon, false);
+                f.Icon = Util.MakeRelative(f.Icon);
             }
         }
 
@@ -1359,7 +1356,7 @@ namespace EsWeb.Controllers
             // again by alias.
             if (opt == null || opt.AppId == 0) //若没有有效的对象，通过Alias查找一次。
             {
-                opt = appRepo.GetOne(CESEnum_KeyName.Alias, app);
+                opt = appRepo.GetOne(CESEnum_KeyName.esByAlias, app);
                 if (appRepo.ErrNumber != 0)
                 {
                     EchoError(appRepo);

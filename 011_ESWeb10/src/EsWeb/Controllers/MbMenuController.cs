@@ -1,20 +1,11 @@
 using ESBasic;
-using ESBasic.ObjectManagement.Management;
-using ESPlus.Application.CAReg.Client;
-using ESPlus.Rapid;
-using ESWeb.Mq;
 using EsWeb.Models;
 using EsWeb.Utility;
 using ICSharpCode.SharpZipLib.Zip;
-using Microsoft.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using ESCal;
-using ESWcf;
-using ESWeb.rapid.client;
 using NPOI.SS.Formula.Functions;
 using NPOI.SS.UserModel;
-using Redis.Client;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -26,7 +17,7 @@ using System.Web.Mvc;
 namespace EsWeb.Controllers
 {
     [MobileDgn(new string[] { }, Roles = "Admin,Designer")]
-    public class MbMenuController : iESWebBaseApiController
+    public class MbMenuController : BaseApiController
     {
         #region 门户菜单
 
@@ -276,7 +267,7 @@ namespace EsWeb.Controllers
 
             cMenus menuItems = null;
             List<TmpWriteReadAcl> canWrites = null;
-            if (ranges.Exists(t => t.RangeType == MbRangeType.功能集))
+            if (ranges.Exists(t => t.RangeType == MbRangeType.Grp))
             {
                 #region 是否有写权限
                 cTmpRepo aclRepo = new cTmpRepo();
@@ -290,7 +281,7 @@ namespace EsWeb.Controllers
                 MbRangeType rangeType = range.RangeType;
                 switch (rangeType)
                 {
-                    case MbRangeType.文本:
+                    case MbRangeType.Txt:
                         #region
 
                         var picBlk = picRepo.GetOne(range.MRId);
@@ -307,7 +298,7 @@ namespace EsWeb.Controllers
                         });
                         #endregion
                         break;
-                    case MbRangeType.功能集:
+                    case MbRangeType.Grp:
                         #region
 
                         var items = funcRepo.GetAll(range.MRId);
@@ -335,7 +326,7 @@ namespace EsWeb.Controllers
                                     rtId = isModule ? "" : s.RtId,
                                     qryId = isModule ? s.RtId : "",
                                     id = s.RtId,
-                                    icon = iconProp != null ? iconProp.icon : ServerFilePathToUrl(s.Icon, false),
+                                    icon = iconProp != null ? iconProp.icon : Util.MakeRelative(s.Icon),
                                     iconProp = iconProp != null ? iconProp.iconProp : null,
                                     style = s.Style,
                                     link = s.Link
@@ -385,11 +376,11 @@ namespace EsWeb.Controllers
                         rangesProps.Add(blkGrps);
                         #endregion
                         break;
-                    case MbRangeType.地球仪:
+                    case MbRangeType.DashBoard:
                         break;
-                    case MbRangeType.报表:
+                    case MbRangeType.DataList:
                         break;
-                    case MbRangeType.指标:
+                    case MbRangeType.KPI:
                         #region
 
                         var rp = kpiRepo.GetOne(range.MRId);
@@ -406,7 +397,7 @@ namespace EsWeb.Controllers
                         });
                         #endregion
                         break;
-                    case MbRangeType.待办列表:
+                    case MbRangeType.Todo:
                         #region
 
                         if (this.IsLogin)
@@ -432,7 +423,7 @@ namespace EsWeb.Controllers
                         #endregion
                         break;
 
-                    case MbRangeType.最近使用:
+                    case MbRangeType.Recent:
                         #region
                         if (this.IsLogin)
                         {
@@ -440,7 +431,6 @@ namespace EsWeb.Controllers
                         }
                         #endregion
                         break;
-                    case MbRangeType.视图列表:
                         #region
 
                         var rl = rlRepo.GetOne(range.MRId);
@@ -470,7 +460,7 @@ namespace EsWeb.Controllers
                         }
                         #endregion
                         break;
-                    case MbRangeType.普通图片:
+                    case MbRangeType.Pics:
                         #region
                         var prp = picRepo.GetOne(range.MRId);
                         if (!string.IsNullOrWhiteSpace(prp.BgImage))//解压多个图片
@@ -573,7 +563,7 @@ namespace EsWeb.Controllers
                             pp = picPro;
                         }
 
-                        pp.RangeType = MbRangeType.文本;
+                        pp.RangeType = MbRangeType.Txt;
                         pp.MenuId = menuId;
                         pp.OrdNum = ordNum;
                         
@@ -594,7 +584,7 @@ namespace EsWeb.Controllers
                         grp.Title = mod.name;
                         grp.OrdNum = ordNum;
                         grp.MenuId = menuId;
-                        grp.RangeType = MbRangeType.功能集;
+                        grp.RangeType = MbRangeType.Grp;
                         grp.Prop = JsonConvert.SerializeObject(new { coln = mod.coln, icoPos = mod.icoPos, showTitle = mod.showTitle });
                         ranGeRepo.Save(grp);
 
@@ -657,7 +647,7 @@ namespace EsWeb.Controllers
 
                         kp.KPId = ConvertHelper.ToInt32(kpiPro.id);
 
-                        kp.RangeType = MbRangeType.指标;
+                        kp.RangeType = MbRangeType.KPI;
                         kp.MenuId = menuId;
                         kp.OrdNum = ordNum;
 
@@ -674,7 +664,7 @@ namespace EsWeb.Controllers
                             todo = ranGeRepo.GetOne(todo.MRId);
                         }
                         todo.Title = mod.name;
-                        todo.RangeType = MbRangeType.待办列表;
+                        todo.RangeType = MbRangeType.Todo;
                         todo.MenuId = menuId;
                         todo.OrdNum = ordNum;
 
@@ -691,7 +681,7 @@ namespace EsWeb.Controllers
                             rc = ranGeRepo.GetOne(rc.MRId);
                         }
                         rc.Title = mod.name;
-                        rc.RangeType = MbRangeType.最近使用;
+                        rc.RangeType = MbRangeType.Recent;
                         rc.MenuId = menuId;
                         rc.OrdNum = ordNum;
 
@@ -719,7 +709,7 @@ namespace EsWeb.Controllers
                         MbFuncInfo func = string.IsNullOrWhiteSpace(linkMode.objId) ? new MbFuncInfo() : mfRepo.GetFuncInfoByLinkId(linkMode.objId, false);
                         rl.FuncId = func.FuncId;
                         rl.Title = mod.name;
-                        rl.RangeType = MbRangeType.视图列表;
+                        rl.RangeType = MbRangeType.DataList;
                         rl.MenuId = menuId;
                         rl.OrdNum = ordNum;
                         rl.RecNum = linkMode.maxN;
@@ -749,7 +739,7 @@ namespace EsWeb.Controllers
                                 {
                                     var img = imgs[i];
                                     var ipath = Util.MapPath(Redirect_Host + img);
-                                    if (File.Exists(ipath))
+                                    if (System.IO.File.Exists(ipath))
                                     {
                                         zipFile.Add(new MSDataSource(new FileStream(ipath,FileMode.Open)), Path.GetFileName(img), CompressionMethod.Stored);
                                     }
@@ -781,7 +771,7 @@ namespace EsWeb.Controllers
                             pics = picBlk;
                         }
 
-                        pics.RangeType = MbRangeType.普通图片;
+                        pics.RangeType = MbRangeType.Pics;
                         pics.MenuId = menuId;
                         pics.OrdNum = ordNum;
 

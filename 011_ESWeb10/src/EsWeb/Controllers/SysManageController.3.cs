@@ -11,37 +11,14 @@ using System.Web.Http;
 using System.Data;
 
 using CLDBCommon;
-using ESDBModel;
 using ESBasic;
-using ESBasic.Logger;
-using ESActualTable;
-using ESRule;
-using ESSystem;
-using ESPlus.Rule;
-using ESPlus.Application.Message.Rule;
-using ESPlus.FileSystem.Rule;
-using ESAccessor3.Handler;
-using ESPlus.Drawing;
-using ESPlus.Drawing.Rule;
-using ESPlus.GIS;
-using ESPlus.MQ.Rule;
-using ESPlus.Rule.Document;
-using ESPlus.Security.EncryptionEngine;
-using ESPlus.Environment;
-using ESPlus.FileSystem;
-using ESPlus.Security;
-using ESPlus.Security.Permission;
-using ESPlus.Security.Permission.Rule;
-using ESPlus.Security.Privilege;
-using ESPlus.Security.Privilege.Rule;
 using EsWeb.Models;
 using System.Data.OleDb;
 using System.Security.Permissions;
 
 namespace EsWeb.Controllers
 {
-    [EsWeb.Auth(Roles = "Admin,DeptAdmin")]
-    public class SysManageController : BaseApiController
+    public partial class SysManageController : BaseApiController
     {
         /// <summary>
         /// 读取单个角色，用于编辑、查看角色
@@ -320,7 +297,7 @@ namespace EsWeb.Controllers
             string sMessage = "";
             // Name uniqueness is checked before anything is written, so a clash leaves the
             // database untouched.
-            if (!repo.CheckUnique(role, out sMessage))
+            if (!repo.CheckUnique(role, ref sMessage))
                 return Api(-1, (int)ESEnumOtherVal.EM_ESCORE_GENERAL + ":" + sMessage);
             if (!repo.Save(role, dba)) 
             {
@@ -453,7 +430,7 @@ namespace EsWeb.Controllers
             int pageSize = ConvertHelper.ToInt32(Request["pageSize"]); //动态表格要显示的行数
             int deptId = ConvertHelper.ToInt32(Request["deptId"]);  //部门ID
             string sort = Request["sort"];
-            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.Asc : CESEnum_OrdType.Desc;
+            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
             string search = Request["search"];
 
@@ -579,7 +556,7 @@ namespace EsWeb.Controllers
             //判断是否分页 这种写法和pagedt不一致
             if (pageSize > 0 && pageId > 0)
             {
-                if (order == CESEnum_OrdType.Asc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     UsersList = UsersList.OrderBy(o => o.GetType().GetProperty(sort).GetValue(o, null)).ToList();
                 }
@@ -613,7 +590,7 @@ namespace EsWeb.Controllers
             int pageSize = ConvertHelper.ToInt32(Request["pageSize"]); //动态表格要显示的行数
             int deptId = ConvertHelper.ToInt32(Request["deptId"]);  //部门ID
             string sort = Request["sort"];
-            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.Asc : CESEnum_OrdType.Desc;
+            CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
             string search = Request["search"];
             // Disabled users are included unless the value is exactly "false", so an empty or
@@ -756,7 +733,7 @@ namespace EsWeb.Controllers
                 string error = "";
                 // The roles are passed as one comma-separated string; failure is detected from
                 // ErrNumber instead of a return value.
-                repo.Delete_n(roles, out error);
+                repo.Delete_n(roles, ref error);
                 if (repo.ErrNumber != 0) {
                     return Api(-1, repo.ErrNumber + ":" + repo.ErrDescription);
                 }

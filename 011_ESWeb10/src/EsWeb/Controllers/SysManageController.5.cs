@@ -6,46 +6,21 @@ using System.Web.Mvc;
 using System.Text;
 using System.IO;
 using System.Data;
-using ESBasic.Algorithm;
 using ESBasic;
-using ESBasic.Helpers;
-using DbBench;
-using ESBasic.Loggers;
-using ESBasic.ObjectManagement.Managers;
 using ESBasic.ObjectManagement;
-using ESBasic.Security;
-using ESBasic.Timing;
-using CLDBAccess;
-using CLDBCfg;
 
 using CLDBCommon;
-using ESPlus.Application;
-using ESPlus.Application.Ast.Client;
 
 
-using EsWeb.Base;
-using ESPlus.Rapid;
-using ESPlus.Security.Identity;
-using ESPlus.Security.Authorization;
-using ESPlus.Security.Permission;
-using ESPlus.Rapid.Dynamic;
-using ESPlus.DataAccess;
-using ESPlus.DataAccess.Schema;
-using ESPlus.FileSystem;
-using ESPlus.Security.Encrypt;
 using System.Web.Http;
 using System.Runtime.Serialization.Json;
 using System.Web.Script.Serialization;
 using EsWeb.Models;
 using ICSharpCode.SharpZipLib;
 using ICSharpCode.SharpZipLib.Zip;
-using EsWeb.Controllers.ApiHelper;
-using EsWeb.Controllers.Helper;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using ESWeb;
 using EsWeb;
-using ESPlus.Serialization;
 
 namespace EsWeb.Controllers
 {
@@ -147,18 +122,18 @@ namespace EsWeb.Controllers
                         // A File property holds a path with an extra extension. The real file is
                         // the same path with the last "." part removed; for example, "x\a.pdf.1"
                         // refers to "x\a.pdf". The cell is used only when that file exists.
-                        if (setting.BaseType == CESEnum_BaseType.File && v != null && !string.IsNullOrEmpty(v.ToString()) && File.Exists(v.ToString().Substring(0, v.ToString().LastIndexOf("."))))
+                        if (setting.BaseType == CESEnum_BaseType.esBaseTypeLink && v != null && !string.IsNullOrEmpty(v.ToString()) && System.IO.File.Exists(v.ToString().Substring(0, v.ToString().LastIndexOf("."))))
                         {
                             string fileName = Path.GetFileName(v.ToString());
                             string newFile = fileDir + Path.DirectorySeparatorChar + fileName;
-                            if (File.Exists(newFile))
+                            if (System.IO.File.Exists(newFile))
                             {
-                                File.Delete(newFile);
+                                System.IO.File.Delete(newFile);
                             }
                             // The file is moved, not copied, into the export folder, so it is no
                             // longer at its old path after the export. The cell then holds only
                             // the bare file name, which points to the copy in the exported folder.
-                            File.Move(v.ToString().Substring(0, v.ToString().LastIndexOf(".")), newFile);
+                            System.IO.File.Move(v.ToString().Substring(0, v.ToString().LastIndexOf(".")), newFile);
                             v = fileName;
                         }
                         // Extra-property columns begin at index 4, after the four fixed columns,
@@ -360,7 +335,7 @@ namespace EsWeb.Controllers
 
                 userRepo.Connect(this.thisConn.m_stateForEsCore3, app.Db);
                 var users = userRepo.GetList("", 0, -1, "", false, "", false, 0, false, true);
-                List<ESUser> list = users.Where(e=> e.UType == CESEnum_UserType.PubUser).ToList();
+                List<ESUser> list = users.Where(e=> e.UType == CESEnum_UserType.autoReg).ToList();
                 if (list == null)
                 {
                     return Api(-1, userRepo.ErrNumber + ":" + userRepo.ErrDescription);
@@ -436,7 +411,7 @@ namespace EsWeb.Controllers
                     WxAccount = dr[8].ToString(),
                     RoleNames = dr[9].ToString(),   //用于设置角色
                     LdDn = dr[10].ToString(),
-                    UType = this.mRm.GetString("R84201") == dr[10].ToString() ? CESEnum_UserType.DealUser : CESEnum_UserType.PubUser, //业务用户
+                    UType = this.mRm.GetString("R84201") == dr[10].ToString() ? CESEnum_UserType.General : CESEnum_UserType.autoReg, //业务用户
                     DeptFullName = dr[12].ToString(),
                     OrdNum = 3,
                 };
@@ -534,7 +509,7 @@ namespace EsWeb.Controllers
                     // listing its directory entry first.
                     Directory.CreateDirectory(Path.GetDirectoryName(fullPath));
                     using (Stream input = zf.GetInputStream(entry))
-                    using (FileStream output = File.Create(fullPath))
+                    using (FileStream output = System.IO.File.Create(fullPath))
                     {
                         input.CopyTo(output);
                     }

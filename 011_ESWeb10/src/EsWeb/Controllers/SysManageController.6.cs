@@ -5,8 +5,6 @@ using System.Linq;
 using System.Net.Http;
 using System.Threading;
 using System.Web.Http;
-using ESCommon;
-using ESCore.Repo;
 using System.Data.OleDb;
 using System.IO;
 using System.Data;
@@ -15,7 +13,6 @@ using NPOI.SS.UserModel;
 using EsWeb.Models;
 using NPOI.HSSF.UserModel;
 using CLDBCommon;
-using ESBasic.Security;
 using ICSharpCode.SharpZipLib.Zip;
 using System.Security.Policy;
 using System.Text;
@@ -25,32 +22,11 @@ using System.Xml.Serialization;
 using Newtonsoft.Json;
 using System.Web;
 using ESCore;
-using CoESDBWrapperLib;
-using ESPlus.Security.EncryptionEngine.Symmetric;
-using ESPlus.Security.EncryptionEngine;
-using ESPlus.FileSystem;
-using ESPlus.Security.EncryptionSettings;
-using ESPlus.Serialization;
 using System.Drawing.Imaging;
-using ESPlus.Security.EncryptionEngine.Asymmetric;
-using ESPlus.Application.Sys;
-using ESBasic.Serializing;
-using ESPlus.Application.Sys.Repository;
-using ESPlus.Application.Basic.Repository;
-using ESPlus.Application.Document;
-using ESPlus.Application.Document.Repository;
 using System.Reflection.Emit;
-using ESPlus.Application.Basic;
-using ESBasic.ObjectManagement.Managers;
-using Spire.Xls.Core.Spreadsheet.PivotTables;
 using Spire.Xls;
 using SpireHelper;
-using ESPlus.Exceptions;
 using System.ServiceProcess;
-using ESPlus.Application.Document.Content;
-using ESPlus.Application.Basic.Content;
-using Location = ESPlus.Application.Basic.Location;
-using ESBasic.Bussiness;
 
 
 namespace EsWeb.Controllers
@@ -256,11 +232,11 @@ namespace EsWeb.Controllers
                 user.WxAccount = userRow[8].ToString();
                 if (mRm.GetString("R84201")==userRow[10].ToString())
                 {
-                    user.UType = CESEnum_UserType.ESReport;
+                    user.UType = CESEnum_UserType.General;
                 }
                 else
                 {
-                    user.UType = CESEnum_UserType.ESPlus;
+                    user.UType = CESEnum_UserType.General;
                 }
                 
                 var picPath = userRow[11].ToString();
@@ -321,10 +297,10 @@ namespace EsWeb.Controllers
                             {
                                 var prop = esAddPropSetting.RealName;
                                 var propValue = userRow[esAddPropSetting.Name].ToString();
-                                if (esAddPropSetting.BaseType == CESEnum_BaseType.image && !string.IsNullOrEmpty(propValue))
+                                if (esAddPropSetting.BaseType == CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(propValue))
                                 {
                                     propValue = extractZipPath + Path.DirectorySeparatorChar + userRow[esAddPropSetting.Name];
-                                    if (!File.Exists(propValue))
+                                    if (!System.IO.File.Exists(propValue))
                                     {
                                         propValue = "";
                                     }
@@ -486,7 +462,7 @@ namespace EsWeb.Controllers
                         }
 
 
-                        if (filter.BaseType==CESEnum_BaseType.image && !string.IsNullOrEmpty(val))
+                        if (filter.BaseType==CESEnum_BaseType.esBaseTypePic && !string.IsNullOrEmpty(val))
                         {
                             val = md.picToLocal(val, 1);
                             if (!string.IsNullOrEmpty(val))

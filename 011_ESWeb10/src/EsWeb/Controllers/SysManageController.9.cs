@@ -1,7 +1,5 @@
 using CLDBCommon;
-using ESWeb.BLL;
 using EsWeb.Models;
-using EsWeb.Repository;
 using ICSharpCode.SharpZipLib.Zip;
 using Newtonsoft.Json;
 using System;
@@ -11,10 +9,6 @@ using System.Text;
 using System.Web;
 using System.Web.Http;
 using System.IO;
-using ESSms;
-using ESMail;
-using CoESCore;
-using ESSmsA;
 namespace EsWeb.Controllers
 {
     public partial class SysManageController : BaseApiController
@@ -33,19 +27,19 @@ namespace EsWeb.Controllers
             var res = false;
             if (state == 0)
             {
-                res = m_repository.SendWaitingEmail(selIds, out retMsg);
+                res = m_repository.SendWaitingEmail(selIds, ref retMsg);
             }
             else
             {
                 if (!string.IsNullOrWhiteSpace(selIds) && !m_repository.Resend(selIds))
                 {
-                    return Api(ErrorType.Error, mRm.GetString("R84212"));
+                    return Api(ApiResultType.Error, mRm.GetString("R84212"));
                 }
-                res = m_repository.SendWaitingEmail("", out retMsg);
+                res = m_repository.SendWaitingEmail("", ref retMsg);
             }
             if (!res)
             {
-                return Api(ErrorType.Error, retMsg);
+                return Api(ApiResultType.Error, retMsg);
             }
 
             return Api();
@@ -59,7 +53,7 @@ namespace EsWeb.Controllers
             var state = ConvertHelper.ToInt32(this.Request["state"]);
             var search = this.Request["search"].ToLower();
             var sort = this.Request["sort"];
-            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.CESDesc : CESEnum_OrdType.CESAsc;
+            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             if (global == 0 && targetId == 0)
@@ -114,7 +108,7 @@ namespace EsWeb.Controllers
             var total = list.Count;
             if (pageSize > 0 && pageId > 0)
             {
-                if (order == CESEnum_OrdType.CESAsc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     list = list.OrderBy(e => e.GetType().GetProperty(sort).GetValue(e, null)).ToList();
                 }
@@ -160,7 +154,7 @@ namespace EsWeb.Controllers
                 sms.RegionCode = esSmSetting.RegionCode;
                 if (!sms.Init())
                 {
-                    return Api(ErrorType.Error, sms.ErrNumber + " :SmsModem-init " + sms.ErrDesc);
+                    return Api(ApiResultType.Error, sms.ErrNumber + " :SmsModem-init " + sms.ErrDesc);
                 }
             }
             else
@@ -173,7 +167,7 @@ namespace EsWeb.Controllers
             }
             long errNumber = 0;
             string errDesc = "";
-            var dataSet = esSmsQ.GetAll(CESEnum_SmState.CESWaitSend);
+            var dataSet = esSmsQ.GetAll(CESEnum_SmState.smwait);
             foreach (var msg in dataSet)
             {
                 var ok = true;
@@ -209,7 +203,7 @@ namespace EsWeb.Controllers
                     else
                     {
                         esSmsQ.UpdateSendSm(oMsg);
-                        return Api(ErrorType.Error, "send fail, userName:" + oMsg.UserName + ", ErrDesc: " + oMsg.ErrDesc);
+                        return Api(ApiResultType.Error, "send fail, userName:" + oMsg.UserName + ", ErrDesc: " + oMsg.ErrDesc);
                     }
                 }
             }
@@ -235,7 +229,7 @@ namespace EsWeb.Controllers
                 return StartSendSms(m_repository);
             }
 
-            return Api(ErrorType.Error, "Resend fail");
+            return Api(ApiResultType.Error, "Resend fail");
         }
 
         #endregion
@@ -252,7 +246,7 @@ namespace EsWeb.Controllers
             var search = this.Request["search"];
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var sort = this.Request["sort"];
-            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.CESDesc : CESEnum_OrdType.CESAsc;
+            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             if (global == 0 && targetId == 0)
             {
@@ -264,7 +258,7 @@ namespace EsWeb.Controllers
             var set = m_repository.GetAll(new CESType_ImFilter
             {
                 State = (CESEnum_ImQSendState)state,
-                Target = this.thisConn.m_stateForEsCore3.loginInfo.feature >= 3 ? (CESEnum_ImQTarget)target : CESEnum_ImQTarget.CESWeb0,
+                Target = this.thisConn.m_stateForEsCore3.loginInfo.feature >= 3 ? (CESEnum_ImQTarget)target : CESEnum_ImQTarget.client,
                 Content = search
             }, ref count, targetId, pageSize, pageId);
 
@@ -284,7 +278,7 @@ namespace EsWeb.Controllers
             }
             if (pageSize > 0 && pageId > 0)
             {
-                if (order == CESEnum_OrdType.CESAsc)
+                if (order == CESEnum_OrdType.eOrderByAsc)
                 {
                     list = list.OrderBy(e => e.GetType().GetProperty(sort).GetValue(e, null)).ToList();
                 }
@@ -347,7 +341,7 @@ namespace EsWeb.Controllers
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             var sort = this.Request["sort"];
-            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.CESDesc : CESEnum_OrdType.CESAsc;
+            var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var startDate = ConvertHelper.ToDateTime(this.Request["startDate"]);
             var endDate = ConvertHelper.ToDateTime(this.Request["endDate"]);
             if (global == 0 && targetId == 0)
@@ -357,7 +351,7 @@ namespace EsWeb.Controllers
             int count = 0;
             var m_repository = new ESAutoTaskRepo();
             m_repository.Connect(this.st, "", "");
-            var taskLogList = m_repository.GetTaskScheLog(pageId, pageSize, out count, state, taskType, search);
+            var taskLogList = m_repository.GetTaskScheLog(pageId, pageSize, ref count, state, taskType, search);
             var list = new List<ESAutoTaskModel>();
             foreach (var taskLog in taskLogList)
             {
@@ -375,14 +369,14 @@ namespace EsWeb.Controllers
                             PTime = taskLog.PTime.ToString("yyyy-MM-dd HH:mm:ss"),
                             Description = taskLog.TaskName,
                             AppName = taskLog.AppName,
-                            RunName = taskLog.TaskType == CESEnum_AutoTaskType.CESETDataCopy ? taskLog.TaskName.Split('_')[taskLog.TaskName.Split('_').Length - 1] : "",
+                            RunName = taskLog.TaskType == CESEnum_AutoTaskType.AutoFill ? taskLog.TaskName.Split('_')[taskLog.TaskName.Split('_').Length - 1] : "",
                             Msg = taskLog.Msg,
                             State = taskLog.State
                         });
                     }
                 }
             }
-            if (order == CESEnum_OrdType.CESAsc)
+            if (order == CESEnum_OrdType.eOrderByAsc)
             {
                 list = list.OrderBy(e => e.GetType().GetProperty(sort).GetValue(e, null)).ToList();
             }
@@ -398,16 +392,16 @@ namespace EsWeb.Controllers
         {
             GetAllApp();
             var logFile = st.loginInfo.workDir + Path.DirectorySeparatorChar + "TaskScheLog.txt";
-            if (File.Exists(logFile))
+            if (System.IO.File.Exists(logFile))
             {
-                File.Delete(logFile);
+                System.IO.File.Delete(logFile);
             }
             var m_repository = new ESAutoTaskRepo();
             m_repository.Connect(thisConn.m_stateForEsCore3,"ESSystem","");
             m_repository.SaveLog(logFile);
-            if (!File.Exists(logFile))
+            if (!System.IO.File.Exists(logFile))
             {
-                return Api(ErrorType.Error, "save-log fail");
+                return Api(ApiResultType.Error, "save-log fail");
             }
             return Api(Util.MakeRelative(logFile));
         }
@@ -511,7 +505,7 @@ namespace EsWeb.Controllers
                     startDate = d1,
                     endDate = d2,
                     Desc = search,
-                }, out count, pageSize, pageId, sort, order);
+                }, ref count, pageSize, pageId, sort, order);
                 if (m_repository.ErrNumber != 0)
                 {
                     EchoError(m_repository);
@@ -565,7 +559,7 @@ namespace EsWeb.Controllers
                     endDate = d2,
                     likeStr = search,
                     deptIds = deptIds
-                }, out count, pageSize, pageId, sort, order);
+                }, ref count, pageSize, pageId, sort, order);
                 if (m_repository.ErrNumber != 0)
                 {
                     EchoError(m_repository);
@@ -615,9 +609,9 @@ namespace EsWeb.Controllers
         public ApiResult SaveLog(int logType)
         {
             var logFile = st.loginInfo.workDir + Path.DirectorySeparatorChar + "log.txt";
-            if (File.Exists(logFile))
+            if (System.IO.File.Exists(logFile))
             {
-                File.Delete(logFile);
+                System.IO.File.Delete(logFile);
             }
 
             if (logType == 0)
@@ -639,9 +633,9 @@ namespace EsWeb.Controllers
                 m_LoginLogRepo.SaveLog(logFile);
             }
 
-            if (!File.Exists(logFile))
+            if (!System.IO.File.Exists(logFile))
             {
-                return Api(ErrorType.Error, "save-log fail");
+                return Api(ApiResultType.Error, "save-log fail");
             }
             return Api(Util.MakeRelative(logFile));
         }

@@ -1,11 +1,6 @@
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.WebTools;
 using CLDBCommon;
-using ESDataIO;
-using ESDataIO.Objects;
 using System.Data;
-using ESDataIO.Objects.WorkFlow;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
@@ -18,6 +13,7 @@ namespace EsWeb.Models
     /// </summary>
     public class WiDealer : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         #region 变量
         CESTypeConnState m_oSt = new CESTypeConnState();
         ConnInfo thisConn = new ConnInfo();
@@ -329,7 +325,7 @@ namespace EsWeb.Models
             {
                 if (false == EsWebCore.BackWis(this.thisConn, wiIds, data, rtId, rcIds, ref errCode, ref errInfo))
                 {
-                    this.SetErr(errInfo, errCode, CESEnum_ErrType.user_define);
+                    this.SetErr(errInfo, errCode, CESEnum_ErrType.Customed);
                     return false;
                 }
                 return true;
@@ -337,7 +333,7 @@ namespace EsWeb.Models
 
             if (false == EsWebCore.DealWis(thisConn, wiIds, data, rtId, rcIds, ref errCode, ref errInfo))
             {
-                this.SetErr(errInfo, errCode, CESEnum_ErrType.user_define);
+                this.SetErr(errInfo, errCode, CESEnum_ErrType.Customed);
                 return false;
             }
             return true;

@@ -9,13 +9,9 @@ using System.Web.UI;
 using ICSharpCode.SharpZipLib.Zip;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;
-using ESBasic.Helpers;
 using EsWeb;
 using CLDBCommon;
 using EsWeb.Utility.ESWebCore;
-using CESDM;
-using CESPrint;
-using wxCrypt;
 
 using ESCal3;
 using DataRow = System.Data.DataRow;
@@ -114,7 +110,7 @@ namespace EsWeb.Utility
                         var tab = rtts[i];
                         // Only VSTAB tables are scanned, so fields of other table styles stay
                         // unreplaced.
-                        if (tab.Style == CESEnum_TabStyle.VSTAB)
+                        if (tab.Style == CESEnum_TabStyle.byCol)
                         {
                             for (int j = 0; j < tab.Fields.Count; j++)
                             {
@@ -155,7 +151,7 @@ namespace EsWeb.Utility
             // are recorded, and the Excel file is kept.
             if (pdfFiles != null)
             {
-                if (type == CESEnum_ExportFileType.expf_PDF || type == CESEnum_ExportFileType.expf_PDF_EXCEL)
+                if (type == CESEnum_ExportFileType.PdfOnly || type == CESEnum_ExportFileType.All)
                 {
                     string absFile = path + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(name) + ".pdf";
                     // Dictionary.Add throws if the same source file is queued twice.
@@ -164,7 +160,7 @@ namespace EsWeb.Utility
             }
             else
             {
-                if (type == CESEnum_ExportFileType.expf_PDF || type == CESEnum_ExportFileType.expf_PDF_EXCEL)
+                if (type == CESEnum_ExportFileType.PdfOnly || type == CESEnum_ExportFileType.All)
                 {
                     string absFile = path + Path.DirectorySeparatorChar + Path.GetFileNameWithoutExtension(name) + ".pdf";
 
@@ -172,7 +168,7 @@ namespace EsWeb.Utility
                 }
                 // For combined exports the Excel file is removed only after the PDF has been
                 // written from it.
-                if (type == CESEnum_ExportFileType.expf_PDF_EXCEL)
+                if (type == CESEnum_ExportFileType.All)
                 {
                     File.Delete(path + Path.DirectorySeparatorChar + name + Path.GetExtension(tmpFile));
                 }

@@ -7,38 +7,21 @@ using System.Xml;
 using System.Web.UI.DataVisualization.Charting;
 using System.Web.Script.Serialization;
 using EsWeb.Models;
-using VBA;
 using System.Web.Mvc.Html;
-using VbPub;
-using ESBARCODELib10;
 using System.Web.Mail;
 using System.Net.Mime;
-using ES.Src.Barcode;          
 using Fleck;
 using System.Web;
-using ESBasic.Net;
-using ESBasic.Net.Rsd;
-using ESBasic.Net.Tcp;
 using Spire.Xls;
-using Spire.Barcode;
-using ES.Utility;
 using System.Data;
-using Es.Core.Cct;
-using Es.Core.Cal;
 using NPOI.SS.UserModel;
-using Es.Core.Print;
 using NPOI.XSSF.UserModel;
 using NPOI.HSSF.UserModel;
 using Spire.Pdf;
 using Spire.Xls.Core;
-using BarcodeObjectClass;
-using IDAutoHandle.DB;
 using System.Security.Cryptography;
-using Es.Core.EIO;
-using Es.Core.Barcode;
 using EsWeb.Utility;
 using Newtonsoft.Json.Linq;
-using Es.Core.Seal;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -1696,7 +1679,7 @@ namespace EsWeb.Utility.ESWebCore
                 case XlChartType.xlDoughnut:
                     chartType = SeriesChartType.Doughnut;
                     break;
-                case XlChartType.xl3DPie:
+                case XlChartType.xl3Dpie:
                     chartType = SeriesChartType.Pie;
                     bIs3D = true;
                     break;

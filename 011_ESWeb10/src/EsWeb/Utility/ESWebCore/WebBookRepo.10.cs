@@ -9,23 +9,14 @@ using System.Runtime.InteropServices;
 using ICSharpCode.SharpZipLib.Zip;
 
 using Microsoft.Win32;
-using ESBasic.Security;
 using ESBasic;
 using ESCal3;
 
 
-using wxCrypto.wxCrypto;
 using CLDBCommon;
-using ESBarcode;
 
-using ESCalclient;
 
-using EsWeb.Utility.Enum;
-using ESCal3Web.xlWeb.wUtilData;
-using ESCal3Web.xlData;
 using EsWeb.Models;
-using Interop.CoESDBWrapperLib;
-using ESBasic.Other;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -62,7 +53,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 int tpK = Util.GetAttributeInt(shNode, "s", 0); //1 区域  2 行表 3 列表 4三维
 
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.e3D)
+                if (tpK == (int)CESEnum_TabStyle.cross)
                 {
                     XmlNode df = shNode.SelectSingleNode("f[@hm=1]"); //zPos attr
                     // rn1 and rn2 are the row count of the hm=1 header and the column count of the
@@ -74,7 +65,7 @@ namespace EsWeb.Utility.ESWebCore
                     Util.SetAttribute(transSh, "rn2", Util.GetAttributeInt(df, "c2", 0) - Util.GetAttributeInt(df, "c1", 0) + 1);
                 }
 
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eSheetArea) //直接取区域
+                if (tpK == (int)CESEnum_TabStyle.simple) //直接取区域
                 {
                     //保证下面有节点,在转化到客户端上时引用的次序才是正确的
                     if (transSh.ChildNodes.Count == 0)
@@ -143,13 +134,13 @@ namespace EsWeb.Utility.ESWebCore
                 }
 
 
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable || tpK == (int)EsWeb.Utility.Enum.edEditArea.eColTable) //直接取区域的行列, 在转化到客户端
+                if (tpK == (int)CESEnum_TabStyle.byRow || tpK == (int)CESEnum_TabStyle.byCol) //直接取区域的行列, 在转化到客户端
                 {
                     int r1 = Util.GetAttributeInt(shNode, "r1", 0);
                     int c1 = Util.GetAttributeInt(shNode, "c1", 0);
                     int rNoId = 0; //加1的一个值
                     bool isU = true; //判断为空行
-                    int rCount = tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable ? Util.GetAttributeInt(shNode, "r2", 0) - r1 + 1 : Util.GetAttributeInt(shNode, "c2", 0) - c1 + 1;
+                    int rCount = tpK == (int)CESEnum_TabStyle.byRow ? Util.GetAttributeInt(shNode, "r2", 0) - r1 + 1 : Util.GetAttributeInt(shNode, "c2", 0) - c1 + 1;
                     for (int sL = 0; sL < rCount; sL++)
                     {
                         isU = true;
@@ -170,13 +161,13 @@ namespace EsWeb.Utility.ESWebCore
 
                         int aRow = 0;
                         int aCol = 0;
-                        if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable)
+                        if (tpK == (int)CESEnum_TabStyle.byRow)
                             aRow = r1 + sL;
                         else aCol = c1 + sL;
                         foreach (XmlNode c in shNode.ChildNodes) //明确一个孩子节点才产生一个的列,
                         {
                             string cName = Util.GetAttribute(c, "i");
-                            if (tpK == (int)EsWeb.Utility.Enum.edEditArea.eRowTable)
+                            if (tpK == (int)CESEnum_TabStyle.byRow)
                                 aCol = Util.GetAttributeInt(c, "c1", 0);
                             else
                                 aRow = Util.GetAttributeInt(c, "r1", 0);
@@ -285,7 +276,7 @@ namespace EsWeb.Utility.ESWebCore
                 }
 
                 //二维表的打印应该按区域打印
-                if (tpK == (int)EsWeb.Utility.Enum.edEditArea.e3D)
+                if (tpK == (int)CESEnum_TabStyle.cross)
                 {
                     string reV = "";
                     string reTxt = "";
@@ -510,7 +501,7 @@ namespace EsWeb.Utility.ESWebCore
                     var tmpTab = tmpFld.Parent;
                     // Tables of the eStand_Save style are left out of the list that is copied to
                     // the local database.
-                    if (tmpTab.Style != CESEnum_TabStyle.eStand_Save)
+                    if (tmpTab.Style != CESEnum_TabStyle.simple)
                     {
                         Pubfunc.f_appItemToList(tmpTab.LocalName, ref tabNames, ",", false);
                     }
@@ -600,8 +591,8 @@ namespace EsWeb.Utility.ESWebCore
             #endregion
 
             //应用条件格式
-            if (this.AppApplyConditionFormat || (m_conn.loginInfo.loginType != CESEnum_LoginType.eQSBMobile
-                && m_conn.loginInfo.loginType != CESEnum_LoginType.eQSBOffice && m_conn.loginInfo.loginType != CESEnum_LoginType.eQSBOfflineCase))
+            if (this.AppApplyConditionFormat || (m_conn.loginInfo.loginType != CESEnum_LoginType.logIESWeb
+                && m_conn.loginInfo.loginType != CESEnum_LoginType.logPC && m_conn.loginInfo.loginType != CESEnum_LoginType.logPC))
             {
                 Dictionary<string, ESWebFmtCond> fhFmtCondCache = new Dictionary<string, ESWebFmtCond>();
                 var fmtConds = m_oWebContentHelper.GetAllFcs(thisBook.kk);
@@ -674,7 +665,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     continue;
                 }
-                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.RtfId == iRtfId);
+                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.fldId == iRtfId);
                 // 取值
                 if (autoSaveFillFld != null)
                 {
@@ -694,7 +685,7 @@ namespace EsWeb.Utility.ESWebCore
                         // 旧档
                         // 进行和数据库数据值的对比，数据库没有存储该字段则不进行自动保存
                         // 数据库里面存在该字段，进行值的比较，有改动则需要保存
-                        if (autoSaveFillFld.BaseType == CESEnum_BaseType.eDate && autoSaveFillFldValObj != null && !string.IsNullOrEmpty(autoSaveFillFldValObj.ToString()))
+                        if (autoSaveFillFld.BaseType == CESEnum_BaseType.esBaseTypeDate && autoSaveFillFldValObj != null && !string.IsNullOrEmpty(autoSaveFillFldValObj.ToString()))
                         {
                             // Dates are parsed before comparing so they can match the DateTime
                             // read from the database. The values are compared with Equals, so the
@@ -751,7 +742,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     continue;
                 }
-                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.RtfId == iRtfId);
+                var autoSaveFillFld = tmpTab.Flds.Find(fld => fld.fldId == iRtfId);
                 if (autoSaveFillFld != null)
                 {
                     // F2.1,T1,

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using EsWeb.Models;
 using System.IO;
-using EsWeb.DataContext;
 using System.Dynamic;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -14,7 +13,6 @@ using System.Web;
 using CLDBCommon;
 using EsWeb.Utility.ESWebCore;
 using System.Web.Hosting;
-using ESBarcode;
 using EsWeb.Utility;
 
 namespace EsWeb.Utility.ESWebCore
@@ -28,7 +26,7 @@ namespace EsWeb.Utility.ESWebCore
             interval.Name = r.RuleName;
             // Hour intervals are multiplied by 60 and any other unit is used as is. A 2-hour rule
             // gives Sec = 120.
-            interval.Sec = r.IntervalUnit == CESEnum_TimeUnit.Hour ?
+            interval.Sec = r.IntervalUnit == CESEnum_TimeUnit.tuHour ?
                 r.HInterval * 60:
                 r.HInterval;
             interval.HasStopCond = !String.IsNullOrEmpty(r.StopCondText);
@@ -107,7 +105,7 @@ namespace EsWeb.Utility.ESWebCore
             public bool IsQryRuleWithOp(cRuleBase r)
             {
                 // True only when the operation lists share an item and the rule is a query rule.
-                return Util.HasIntersection(r.Op, op2, ",") ? r.RuleType == Enum_RuleType.QRYCAREULE : false;
+                return Util.HasIntersection(r.Op, op2, ",") ? r.RuleType == Enum_RuleType.eRuleQrySimple : false;
 
             }
         }

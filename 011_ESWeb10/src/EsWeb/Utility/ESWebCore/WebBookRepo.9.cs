@@ -8,54 +8,14 @@ using System.Xml.Serialization;
 using System.Resources;
 
 using ESBasic;
-using ESBasic.Helpers;
 using CLDBCommon;
-using ESCal3.结果样式库;
-using ESCal3.数据库;
-using ESCal3.数据访问;
-using ESCal3.函数库;
-using ESCal3.函数库.Caculator.Model;
-using ESCal3.函数库.Caculator;
-using ESCal3.语法解释器;
 using ESCalCln10;
-using ESCalCln10.FtlLib.CellClrNode;
-using ESCalCln10.Helpers;
-using ESCalCln10.Rise27013Lib;
-using ESDm.Data;
-using ESDm.Repository.ESRc;
-using ESDm.Repository;
-using ESWFCln10;
-using ESWFCln10.Helper;
-using EsWeb.App_GlobalResources;
 using EsWeb.Controllers;
 using EsWeb.Models;
-using EsWeb.Models.Repository;
-using ESBasePrint_36013;
-using EsWeb.Utility.ESWebCore.PrintService;
-using ESWebBaseLib.缓存;
-using ESWebBaseLib.数据类型;
-using EsWeb.Core;
 using Newtonsoft.Json;
-using ESWeb12.Models;
-using ESDm.Repository.ESPg;
-using ESDm_Entity;
-using ESWebPower.Models;
 using Spire.Xls;
-using EsWeb.Models.XlContent;
 using Spire.Xls.Core.Spreadsheet;
-using EsWeb.Models._Base;
-using EsWeb.Models.XlHelper;
-using Core_Secret;
-using CoESDBWrapperLib;
-using EsWeb12.XlHelpers;
-using EsWeb12.RcService;
-using EsWeb12.XlUtils;
-using ESWebBaseLib.YzLib;
-using ESCalCln10.Helpers.Range;
 using System.Security.Cryptography;
-using ESCloudClient;
-using ESBasic.Loggers;
-using EsWeb12.Models;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -410,11 +370,11 @@ namespace EsWeb.Utility.ESWebCore
 
         private CLDBCommon.ESDataTypes dbType_(CESEnum_BaseType bt)
         {
-            if (bt == CESEnum_BaseType.Number)
+            if (bt == CESEnum_BaseType.esBaseTypeNum)
             {
                 return CLDBCommon.ESDataTypes.Double;
             }
-            if (bt == CESEnum_BaseType.Date)
+            if (bt == CESEnum_BaseType.esBaseTypeDate)
             {
                 return CLDBCommon.ESDataTypes.Date;
             }
@@ -584,14 +544,14 @@ namespace EsWeb.Utility.ESWebCore
                 // The offset inside the field depends on table style. Cell uses both offsets.
                 // TopToBottom uses the row offset. LeftToRight uses the column offset as the
                 // record step. Any other style reads offset 0.
-                if (oldFld.Parent.Style == CESEnum_TabStyle.Cell)
+                if (oldFld.Parent.Style == CESEnum_TabStyle.simple)
                 {
                     rStep = r - oldFld.Rng.r1;
                     cStep = c - oldFld.Rng.c1;
                 }
-                else if (oldFld.Parent.Style != CESEnum_TabStyle.LeftToRight)
+                else if (oldFld.Parent.Style != CESEnum_TabStyle.byCol)
                 {
-                    if (oldFld.Parent.Style == CESEnum_TabStyle.TopToBottom)
+                    if (oldFld.Parent.Style == CESEnum_TabStyle.byRow)
                     {
                         rStep = r - oldFld.Rng.r1;
                     }
