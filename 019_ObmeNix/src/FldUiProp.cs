@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
 
-using ClData2;
 using CLDBCommon;
-using CTCOpenAPI;
 
 
 

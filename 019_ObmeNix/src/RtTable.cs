@@ -1,5 +1,4 @@
 using System.Linq;
-using ESBaseLiteCore;
 
 public class RtTable {
     public RtFlds Fields { get; set; }

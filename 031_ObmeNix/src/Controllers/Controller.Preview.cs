@@ -2,20 +2,8 @@
 /// 預展模式合作
 /// </summary>
 using System.Web.Mvc;
-using ESCore.ExtendFunction;
-using ESCore.File;
-using ESCore.Interface;
-using ESCore.Memory;
-using ESCore.Utils;
 using ObmeNix.Models;
-using ESWebCore12.Filters;
-using ESWebCore12.MvcCore.HtmlHelpers;
-using ESWebCore12.Unility;
 using CLDBCommon;
-using CLDBCommon.Model;
-using CLDBCommon.Model.Args;
-using CLDBCommon.Model.IO;
-using CLDBCommon.Utility;
 using ESCore;
 namespace ObmeNix.Controllers
 {

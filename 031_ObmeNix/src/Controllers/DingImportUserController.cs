@@ -5,15 +5,10 @@ using System.Linq;
 using ObmeNix.Models;
 using ObmeNix.Filters;
 using ESEnum;
-using ESBase.Util;
 using System.Web;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Converters;
 using System.ComponentModel.DataAnnotations;
-using ESEntities;
-using ESBase.Sec;
-using ESBase.Base;
-using ESBase.UDDI;
 
 namespace ObmeNix.Controllers
 {

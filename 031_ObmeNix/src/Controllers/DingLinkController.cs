@@ -4,7 +4,6 @@ using System.Runtime.CompilerServices;
 using System.Web;
 using System.Web.Mvc;
 using System.Web.UI;
-using ObmeNix.Extensions;
 using ObmeNix.Models;
 
 namespace ObmeNix.Controllers

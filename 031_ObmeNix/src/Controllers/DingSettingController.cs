@@ -5,10 +5,8 @@ using System.Web;
 using System.Web.Mvc;
 using ObmeNix.Models;
 using Newtonsoft.Json;
-using Pub.Class;
 using ObmeNix.Filters;
 using System.Text;
-using ObmeNix.Extensions;
 
 namespace ObmeNix.Controllers
 {

@@ -6,18 +6,13 @@ using System.Web;
 using System.Web.Mvc;
 using System.Web.Routing;
 
-using Com.Mellatro.Utils; // PMsg, SysLogger, dq, CLEnvInfo, JsonHelper
-using Com.Mellatro.DBClass; //A_DicTabList
 using ESWeb10; // CESTypeConnState
 using ESCore3; //CEicTable
 using Newtonsoft.Json;
 using ICSharpCode.SharpZipLib.Zip;
 
-using EIC;
-using ESEanLib;
 using CLDBCommon;
 using ObmeNix.Models;
-using ESWebCore12;
 using System.Data.SqlClient;
 
 

@@ -1,6 +1,4 @@
-using ESBase;
 using ObmeNix.Models;
-using ObmeNix.Utility;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

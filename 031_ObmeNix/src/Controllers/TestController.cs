@@ -3,7 +3,6 @@ using System.Web;
 using System.Web.Mvc;
 using ObmeNix.Models;
 using Newtonsoft.Json;
-using ESCommon;
 
 namespace ObmeNix.Controllers
 {

@@ -5,9 +5,7 @@ using System.IO;
 using System.Text;
 using System.Web;
 using System.Web.Mvc;
-using ESCommon;
 using wxCrypt;
-using Cryptor = ObmeNix.Models.Cryptor;
 
 namespace ObmeNix.Controllers
 {

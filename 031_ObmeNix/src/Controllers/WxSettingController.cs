@@ -5,7 +5,6 @@ using System.Text;
 using System.Web;
 using System.Web.Mvc;
 using System.Web.Routing;
-using ESBaseNetnew;
 using ObmeNix.Filters;
 using ObmeNix.Models;
 

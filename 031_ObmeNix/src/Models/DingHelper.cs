@@ -13,6 +13,7 @@ namespace ObmeNix.Models
 {
     public class DingHelper : ESBaseObj, IDingHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private string m_sAccessToken;
         private DateTime m_dAccessTokenExpire;
 

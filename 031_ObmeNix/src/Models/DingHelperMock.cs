@@ -1,21 +1,4 @@
-using DingLib;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.Loggers;
-using ESBasic.Security;
-using ESBasic.Security.AES.NetCross;
-using ESBasic.ObjectManagement.Managers;
-using ESPlus.Application.DingTalk;
-using ES_DPF_Tasks;
-using ESPlus.Application.ListPara;
-using ESPlus.Rapid;
-using ESPlus.Serialization;
-using ESPlus.Application.ListBatchPara;
-using ESPlus.Application;
-using ESPlus.Application.CIB.Base;
-using ES_Building_Tasks;
-using ES_DingDing.H5;
-using ESBasic.Security.AES;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -30,6 +13,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class DingHelperMock:ESBaseObj,IDingHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private string m_sAccessToken = "ACCESS_TOKEN_PLACEHOLDER";
 
         private DateTime m_dAccessTokenExpire = DateTime.Now;

@@ -1,6 +1,4 @@
 using ESBasic;
-using ESBasic.ObjectManagement.Managers;
-using ESBasic.Security.AES;
 
 namespace ObmeNix.Models
 {

@@ -1,7 +1,5 @@
 using System.Collections.Generic;
-using DingLib;
 using ESBasic;
-using ESBasic.Helpers;
 using Newtonsoft.Json.Linq;
 
 namespace ObmeNix.Models

@@ -1,12 +1,4 @@
 using ESBasic;
-using ESBasic.Collections;
-using ESPlus.Serialization;
-using ESPlus.FileSystem;
-using ESPlus.DataExchange;
-using ESPlus.Security.EPerson;
-using ESPlus.Security.EPerson.Buildins.Studio;
-using ESPlus.Security.EPerson.Studio;
-using ES_SYS_Tasks;
 
 namespace ObmeNix.Models
 {

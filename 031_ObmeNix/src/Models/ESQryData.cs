@@ -6,11 +6,9 @@ using System.Web.Mvc;
 using System.Security.Cryptography;
 using ESWeb10;
 using ESWeb10.ESWeb10;
-using Interop.CoESOakLib;
 using CLDBCommon;
 using ESBaseCore;
 using ESCore3;
-using ESWebCore12;
 using Newtonsoft.Json;
 using System.Drawing.Imaging;
 using System.Xml;
@@ -20,6 +18,7 @@ namespace ObmeNix.Models
 {
     public class ESQryData : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private CESTypeConnState m_oSt = new CESTypeConnState();
         private ESWeb10.ESWeb10.connInfo thisConn = new ESWeb10.ESWeb10.connInfo();
 

@@ -537,6 +537,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class FormLayoutInfo: ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 功能点信息 对象的仓储
         /// </summary>

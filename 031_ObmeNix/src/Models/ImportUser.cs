@@ -10,6 +10,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class ImportUser:ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 公司所有部门
         /// </summary>

@@ -1,4 +1,3 @@
-using CDLBCommon;
 using ESWeb10;
 using Newtonsoft.Json;
 using System;
@@ -10,6 +9,7 @@ namespace ObmeNix.Models
 {
     public class MbPopList : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         BOTable m_oDt;
         int m_iTotalCount;                      // 参选记录总数
         int m_iPageCount;                       // 总页数

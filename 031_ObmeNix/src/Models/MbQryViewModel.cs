@@ -1,11 +1,6 @@
 using ESBasic;
-using ESBasic.Security;
 using ESCore;
-using ESEDBC;
-using ESEDBC.Parsers;
-using ESWeb.Models;
 using ESWeb10;
-using skx;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -16,6 +11,7 @@ namespace ObmeNix.Models
 {
     public class MbQryViewModel : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         ESQryData m_oData;
         MbScenario m_oScenario;
         List<PageControl> m_oPageList;

@@ -1,6 +1,4 @@
 using CLDBCommon;
-using ESCore3.Core.Enum;
-using ESWebCore12;
 using ICSharpCode.SharpZipLib.Tar;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;

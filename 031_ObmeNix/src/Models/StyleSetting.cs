@@ -15,7 +15,7 @@ namespace ObmeNix.Models
         /// <summary>
         /// 工作示风格列表
         /// </summary>
-        public Dictionary<string, List<Models.MbStyle>> StyleList { get; set; }
+        public Dictionary<string, List<MbStyle>> StyleList { get; set; }
 
         private StyleSetting()
         {
@@ -27,7 +27,7 @@ namespace ObmeNix.Models
         /// </summary>
         /// <param name="appName"></param>
         /// <returns></returns>
-        public List<Models.MbStyle> this[string appName]
+        public List<MbStyle> this[string appName]
         {
             get
             {

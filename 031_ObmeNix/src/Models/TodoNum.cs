@@ -1,4 +1,3 @@
-using ESBaseK;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -3,11 +3,8 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
-using ESBasic.Obsolete;
 
 using ESBasic;
-using ESBasic.Logger;
-using ESBasic.Helpers;
 using ESBasic.ObjectManagement;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -23,6 +20,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class WiDealer : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         #region Members
 
         private CESTypeConnState m_oSt;

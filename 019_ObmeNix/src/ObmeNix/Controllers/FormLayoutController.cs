@@ -4,7 +4,6 @@ using ObmeNix.Controllers;
 using ObmeNix.Models;
 using BriroDor;
 using ICSharpCode.SharpZipLib.Zip;
-using Interop.CoESOakLib;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

@@ -8,16 +8,12 @@ using System.Text;
 using BriroDor.Models;
 using BriroDor.ValueObject;
 using BriroDor.Public;
-using ESWeb.Models;
 using ClESRule;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using ObmeNix.Models;
 using CLDBCommon;
-using ESRule;
-using Pubfunc;
 using wxCrypt;
-using ESWxCrypt;
 
 namespace ObmeNix.Controllers
 {

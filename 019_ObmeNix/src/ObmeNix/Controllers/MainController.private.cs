@@ -9,16 +9,12 @@ using System.Security.Cryptography;
 using BriroDor.Models;
 using BriroDor.ValueObject;
 using BriroDor.Public;
-using ESWeb.Models;
 using System.IO;
 using ClESRule;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using ObmeNix.Models;
 using CLDBCommon;
-using ESRule;
-using Pubfunc;
-using ESWxCrypt;
 
 namespace ObmeNix.Controllers
 {

@@ -5,15 +5,11 @@ using ESCore;
 using BriroDor.Models;
 using BriroDor.ValueObject;
 using BriroDor.Public;
-using ESWeb.Models;
 using ClESRule;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using ObmeNix.Models;
 using CLDBCommon;
-using ESRule;
-using Pubfunc;
-using ESWxCrypt;
 
 namespace ObmeNix.Controllers
 {

@@ -6,16 +6,12 @@ using ESCore;
 using BriroDor.Models;
 using BriroDor.ValueObject;
 using BriroDor.Public;
-using ESWeb.Models;
 using ClESRule;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Xml;
 using ObmeNix.Models;
 using CLDBCommon;
-using ESRule;
-using Pubfunc;
-using ESWxCrypt;
 
 namespace ObmeNix.Controllers
 {

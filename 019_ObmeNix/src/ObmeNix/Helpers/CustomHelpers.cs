@@ -8,7 +8,6 @@ using System.Web;
 using System.Web.Mvc;
 using System.Web.Mvc.Html;
 using System.Web.Routing;
-using SylaBex.ESFacade;
 
 namespace ObmeNix.Helpers
 {

@@ -1,10 +1,6 @@
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.ObjectManagement.Managers;
 using ESCore;
 using ESWeb10;
-using ESWebCore;
-using ESWebCore.BussinessLogic;
 using System.Collections.Generic;
 using System.Web;
 

@@ -1,5 +1,4 @@
 using System;
-using ESBaseWeb.Models;
 
 namespace ObmeNix.Models {
     /// <summary>

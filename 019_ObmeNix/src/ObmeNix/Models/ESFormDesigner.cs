@@ -14,6 +14,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class ESFormDesigner : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private int m_iFuncId;
         private string m_sFuncName;
         private string m_sLinkId;

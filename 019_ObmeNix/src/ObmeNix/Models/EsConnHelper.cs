@@ -4,10 +4,8 @@ using System;
 using System.Net;
 using System.Web;
 using System.Web.SessionState;
-using ESBrain;
 using ESWeb10;
 using ObmeNix.Resource; 
-using CDSign;
 
 namespace ObmeNix.Models
 {

@@ -15,16 +15,13 @@ using Newtonsoft.Json;
 using ESFramework;
 
 using ObmeNix.Resource;
-using db = ESFramework.BaseModels.cWorkItemRepo;
-using ESBase.Consts.PlatformConsts;
-using iESRule;
-using ESEnums;
 
 namespace ObmeNix.Models {
 	/// <summary>
 	/// 自定义表单模型对象
 	/// </summary>
 	public class MbForm:ESBaseObj {
+	    public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
 		private MbFormProp m_oMbFormProp; // 与MVC表单相关的属性
 		/// <summary>
 		/// 与MVC表单相关的属性

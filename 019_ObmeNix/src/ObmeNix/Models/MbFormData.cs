@@ -17,6 +17,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class MbFormData : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 表單資料
         /// </summary>

@@ -18,6 +18,7 @@ namespace ObmeNix.Models
     /// </summary>    
     public class MbFormList : ESBaseObj, IESFormList
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 明細
         /// </summary>

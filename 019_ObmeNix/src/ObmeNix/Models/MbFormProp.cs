@@ -7,6 +7,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class MbFormProp : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 唯一编码
         /// </summary>

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
-using ESUTIL2;
 
 namespace ObmeNix.Models
 {
@@ -11,6 +10,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class MbFormTable :ESBaseObj, IESFormTable
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 缺省表单
         /// </summary>

@@ -10,6 +10,7 @@ namespace ObmeNix.Models
 {
     public class MbFormViewModel : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private MbFormProp m_oProp;
         private MbFormData m_oData;
         private MbScenario m_oScenario;
@@ -49,7 +50,7 @@ namespace ObmeNix.Models
             // Scenario layout none falls back to the application-wide default layout.
             m_oProp.ScenarioShowType = m_oScenario.ShowType;
             m_oProp.ScenarioLayout = m_oScenario.Layout;
-            if (m_oProp.ScenarioLayout == Enum_ScenarioLayout.none)
+            if (m_oProp.ScenarioLayout == Enum_ScenarioLayout.inherit)
             {
                 m_oProp.ScenarioLayout = AppSetting.Current.Setting.ScenarioLayout;
             }

@@ -13,6 +13,7 @@ namespace ObmeNix.Models
 {
     public class MbPopList : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private BOTable m_oDt;
         private Int32 m_iTotalCount;
         private Int32 m_iPageCount;

@@ -4,19 +4,10 @@ using System.Net.NetworkInformation;
 using System.Web.Mvc;
 using System.ComponentModel.DataAnnotations;
 
-using ESBase.Help.Helper;
 
-using ESBase.Security;
 
 using ESBasic;
-using ESBasic.Security;
-using ESBasic.Data;
-using ESBasic.Enums;
-using ESBasic.CodeTemplate;
-using ESWebCore.Public;
 
-using ESBasic.Logger;
-using ESBasic.Communications;
 
 using BriroDor.ValueObject;
 using System.Web.SessionState;
@@ -24,7 +15,6 @@ using BriroDor.Models;
 
 using ClESRule;
 
-using ESWebCore.Models;
 using CLDBCommon;
 
 namespace ObmeNix.Models

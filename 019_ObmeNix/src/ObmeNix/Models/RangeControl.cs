@@ -2,11 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Web;
 using ESCore3;
-using ESBaseRule;
 using System.Web.Mvc;
-using BigDataTable;
-using CIOQuery;
-using RDBBaseClass;
 using System.IO;
 namespace ObmeNix.Models
 {

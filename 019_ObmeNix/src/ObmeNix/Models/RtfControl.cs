@@ -1,7 +1,6 @@
 using System.Web;
 using System.Web.Mvc;
 using ESCore3;
-using BigDataTable;
 namespace ObmeNix.Models
 {
     /// <summary>

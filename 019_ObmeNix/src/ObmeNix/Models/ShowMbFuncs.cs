@@ -2,13 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 
-using ClData2;
 using ObmeNix.Controllers;
 
 namespace ObmeNix.Models
 {
   public class ShowMbFuncs : ESBaseObj
   {
+      public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
     MbFuncInfoRepository m_oMbFuncInfoRep;
 
     ESTmpClassRepo m_oTmpClass;

@@ -7,10 +7,8 @@ using System.Net;
 using System.Security.Cryptography;
 using System.Text;
 using System.Web;
-using ESBrain;
 using Newtonsoft.Json.Linq;
 using ObmeNix;
-using CDSign;
 
 namespace ObmeNix.Models
 {
@@ -20,6 +18,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class TencentCloudHelper : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
 
         private string SecretId, SecretKey;
 

@@ -9,6 +9,7 @@ namespace ObmeNix.Models
 {
     public class WxApiCaller : ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private const string cstUrlGetAccessToken = "https://api.weixin.qq.com/cgi-bin/token?grant_type=client_credential&appid={0}&secret={1}";
 
         private const string cstUrlGetMenu = "https://api.weixin.qq.com/cgi-bin/menu/get?access_token={0}";

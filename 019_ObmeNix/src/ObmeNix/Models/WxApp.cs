@@ -1,4 +1,3 @@
-using EPolicyDefine;
 using System.ComponentModel.DataAnnotations;
 using BriroDor;
 using ESBasic;

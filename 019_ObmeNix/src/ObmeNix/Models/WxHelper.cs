@@ -4,11 +4,9 @@ using System.Web;
 using wxCrypt.Tencent;
 using ClESRule;
 using Newtonsoft.Json;
-using ESWebCore;
 using System.Xml;
 using System.Security.Cryptography;
 using System.Text;
-using ESWebCore.Consts;
 
 namespace ObmeNix.Models
 {
@@ -19,6 +17,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class WxHelper : ESBaseObj,IWxHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         WXBizMsgCrypt m_oWxcpt;
         string m_sAccessToken = "";
         DateTime m_dAccessTokenExpire = DateTime.Now;

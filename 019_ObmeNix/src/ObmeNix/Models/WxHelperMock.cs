@@ -13,6 +13,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class WxHelperMock : ESBaseObj,IWxHelper  
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         private WXBizMsgCrypt m_oWxcpt;  // 加密类
 
         private string m_sAccessToken;          //获取微信token的时候，需要以下字段

@@ -3,8 +3,6 @@ using System.Web;
 using System.Web.Mvc;
 using ObmeNix.ViewModel;
 using ObmeNix.Models;
-using ESWebCore;
-using ESWebCore.EntityExtend;
 using ClESRule;
 
 namespace System.Web.Mvc
