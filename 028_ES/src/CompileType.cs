@@ -329,6 +329,12 @@ public enum CESEnum_ErrType : int {
     ParameterError = ProgramErr,
     DataErr = DBErr,
     DBUKError = DBErr,
+    // ObmeNix's spellings.
+    Db = DBErr, DB = DBErr, err_code_exp = ProgramErr, err_code_json = ProgramErr, Exception = ProgramErr, System = ProgramErr,
+    erDps_Sys = ProgramErr, APIThrow = ProgramErr, ObjScope = ProgramErr, THIRD_PARTY = WxInterface, WxServer = WxInterface,
+    CES = ESWebCore, eAPP = ESWebCore, CESBrain = ESWebCore, stage = UserError, other = Customed, sort = Customed,
+    Message = Customed, NORMAL = Customed, General = Customed, Custom = Customed, Common = Customed, NoError = Customed,
+    ERRTYPE_NOT_SET = Undefined,
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.

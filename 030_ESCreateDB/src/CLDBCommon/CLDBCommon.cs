@@ -25,6 +25,8 @@ namespace CLDBCommon
         Service = 5,
 
         MiviBex = 6,
+
+        ObmeNix = Web, // the mobile web site
     }
 
     public enum CESEnum_CompOp
@@ -200,6 +202,8 @@ namespace CLDBCommon
         kloginNeedEmailVerCode, //需要邮箱验证码
         kloginEmailVerCodeErr,//邮箱验证码错误 
         kloginEmailVerCodeExpireTime,//邮箱验证码已过期
+        // ObmeNix's spellings.
+        LOGIN_OK = kLoginNoError, NoError = kLoginNoError, NeedPhoneVerify = kloginNeedVerCode, l_errExpired = kLoginPwdExpired,
     }
 
     //登陆方式
@@ -230,6 +234,11 @@ namespace CLDBCommon
 
         logFs = 11,
 
+        // ObmeNix's spellings: the mobile portal on any device, the web, WeChat and DingTalk.
+        FOR_GENERAL = logIESWeb, FOR_PDA = logIESWeb, FOR_PAD = logIESWeb, FOR_PHONE = logIESWeb, mobile = logIESWeb,
+        iPortalWeb = logIESWeb, iPortalWebAndriod = logAndroid, iPortalWebApple = logIOS, IESMonitor = logIESWeb,
+        NORMAL_WEB = logESWeb, PlatformWeb = logESWeb, web = logESWeb, Wechat = logWx, WxMiniProgram = logWxMini,
+        FOR_DINGMINI = logDing, DingTalk = logDing,
     }
 
     public enum CESEnum_SpecialBaseType : int

@@ -144,7 +144,7 @@ namespace ObmeNix.Controllers
            
             bool bChgPwd = false;
             CESEnum_LoginErrResult LoginErr = CESEnum_LoginErrResult.LOGIN_OK;
-            if (!Login(login.Server, login.Port, login.Db, login.Uid, login.Pwd, out bChgPwd, out LoginErr, loginType, (short)(login.RememberPwd ? 1 : 0), login.WxAgentId,login.AppServer,login.VerCode,login.DingAgentId))
+            if (!Login(login.Server, login.Port, login.Db, login.Uid, login.Pwd, ref bChgPwd, ref LoginErr, loginType, (short)(login.RememberPwd ? 1 : 0), login.WxAgentId,login.AppServer,login.VerCode,login.DingAgentId))
             {
                 login.LoginErr = LoginErr;
                 if (LoginErr != CESEnum_LoginErrResult.NeedPhoneVerify)
@@ -315,7 +315,7 @@ namespace ObmeNix.Controllers
                 }
                 short RemPwd = (short)((isRemeberPwd == "true") ? 1 : 0);
 
-                if (Login(si.Server, si.Port, db, uid, pwd, out bChgPwdOK, out LoginErr, loginType, RemPwd, 0, appServer,verCode,0))
+                if (Login(si.Server, si.Port, db, uid, pwd, ref bChgPwdOK, ref LoginErr, loginType, RemPwd, 0, appServer,verCode,0))
                 {
                     SaveAppServerToCookie(appServer, db);
                 }              

@@ -109,6 +109,17 @@ namespace ObmeNix.Controllers
         /// 当页面不需要Login再次登录， 仅获取已登录的Conn
         /// </summary>
         /// <returns></returns>
+        /// <summary>The current connection state under the name 019's controllers call.</summary>
+        protected CESTypeConnState CurrentEsConnState()
+        {
+            return CurrentConnState();
+        }
+
+        protected bool IsAdmin()
+        {
+            return thisConn.m_stateForEsCore3.loginInfo.isAdmin;
+        }
+
         protected CESTypeConnState CurrentConnState()
         {
             try
@@ -211,7 +222,7 @@ namespace ObmeNix.Controllers
                 CESTypeConnState stateNew = new CESTypeConnState ();
                 // Opens the core connection first. On failure the caller gets the core's login
                 // error result, and m_err holds the core's error.
-                bool rlt = uRepo.GetInitConn(aInfo, out connApplyRet, out stateNew);
+                bool rlt = uRepo.GetInitConn(aInfo, ref connApplyRet, ref stateNew);
                 if (!rlt)
                 {
                     loginErrResult = connApplyRet.loginErrResult;
