@@ -103,7 +103,7 @@ namespace ObmeNix.Models
             // Zero means "no filter" and returns the shared collection itself, not a copy; appId
             // values other than zero return a new collection keyed by AgentId.
             if (appId == 0) return m_oWxApps;
-            IEnumerable<WxApp> apps = m_oWxApps.Where(x => x.AppId == appId);
+            IEnumerable<WxApp> apps = m_oWxApps.Where<WxApp>(x => x.AppId == appId);
             WxApps wxapps = new WxApps();
             foreach (WxApp app in apps)
             {
@@ -175,7 +175,7 @@ namespace ObmeNix.Models
             // As for WeChat, zero returns the shared collection and any other value returns a
             // filtered new one.
             if (appId == 0) return m_oDingApps;
-            IEnumerable<DingApp> apps = m_oDingApps.Where(x => x.AppId == appId);
+            IEnumerable<DingApp> apps = m_oDingApps.Where<DingApp>(x => x.AppId == appId);
             DingApps wxapps = new DingApps();
             foreach (DingApp app in apps)
             {
