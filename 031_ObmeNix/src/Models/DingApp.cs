@@ -253,7 +253,7 @@ namespace ObmeNix.Models
     public class DingApps : Dictionary<int, DingApp>, IEnumerable<DingApp>
     {
 
-        CESTypeConnState m_oConnState = null;
+        CESTypeConnState m_oConnState = default(CESTypeConnState);
 
         DingAppRepository m_oRepository = null;
 

@@ -50,7 +50,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class DingDepts : Dictionary<int, DingDept> {
         CESError m_oErrInfo = null;
-        CESTypeConnState m_st = null;
+        CESTypeConnState m_st = default(CESTypeConnState);
 
         public DingDepts(){
             m_oErrInfo = new CESError();

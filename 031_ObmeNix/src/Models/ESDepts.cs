@@ -8,7 +8,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class ESDepts : System.Collections.Generic.Dictionary<int, ESDept>
     {
-        private CESTypeConnState m_oConnState = null;
+        private CESTypeConnState m_oConnState = default(CESTypeConnState);
 
         ESDeptRepo m_oRepository;
 

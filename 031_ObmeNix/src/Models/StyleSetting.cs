@@ -92,13 +92,13 @@ namespace ObmeNix.Models
         {
             // Without a logged-in session this returns the default state, and ReLoad then reads db
             // from that.
-            if (HttpContext.Current.Session[Const.SES_CONN_INFO] == null)
+            if (HttpContext.Current.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State] == null)
             {
                 return default(CESTypeConnState);
             }
             else
             {
-                var conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Current.Session[Const.SES_CONN_INFO];
+                var conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Current.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State];
                 return conn.m_stateForEsCore3;
             }
         }

@@ -36,10 +36,10 @@ namespace ObmeNix.Models
 
         private CESTypeConnState GetCurrentConnState()
         {
-            // Returns null when the session holds no connection info.
-            if (HttpContext.Current.Session[SessionConst.CONN_INFO] == null)
-                return null;
-            ESWeb10.ESWeb10.connInfo conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Current.Session[SessionConst.CONN_INFO];
+            // Returns an unassigned state when the session holds no connection info.
+            if (HttpContext.Current.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State] == null)
+                return default(CESTypeConnState);
+            ESWeb10.ESWeb10.connInfo conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Current.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State];
 
             return conn.m_stateForEsCore3;
         }
