@@ -622,6 +622,7 @@ public enum CESEnum_LoginType : int {
 public enum CESEnum_MbFirstPage : int {
     Work = 0,
     Todo = 1,
+    WORKITEM = Todo, // ObmeNix's spelling: the work items to do
 }
 public enum CESEnum_MenuStyle : int {
     standard = 0,

@@ -1136,4 +1136,6 @@ public partial class ESUserRepo : BOSet
         email,
         openId,
 
+        // ObmeNix's spellings: by login (0 falls back to it), by mobile phone, by the mini program's open id.
+        USER_LOGIN = 0, UserLogin = 0, Mobile = mobilePhone, Cm = openId,
     }
