@@ -39,7 +39,7 @@ namespace ObmeNix.Controllers
             
             if (si.Host == "")
             {
-                m_err.SetError(200,"当前应用找不到对应的服务器",CESEnum_ErrType.CES);
+                m_err.SetError(200,"当前应用找不到对应的服务器","",CESEnum_ErrType.CES);
                 return View("_loginErrPage",m_err);
             }
 
