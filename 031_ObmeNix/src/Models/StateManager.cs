@@ -3,6 +3,8 @@ using System.Web;
 using System.Data;
 using System.Linq;
 using System.Collections.Generic;
+using BriroDor.Models;
+using BriroDor.ValueObject;
 
 namespace ObmeNix.Models
 {
@@ -27,6 +29,13 @@ namespace ObmeNix.Models
         private static DingApps m_oDingApps = new DingApps();       // 数据库中维护的钉钉企业
         private static List<AuthInfo> m_listAuth;                   // 授权配置列表
         private static string m_sAppRoot;                           // 应用程序根路径
+        // 微信公众号 (019's official-account cache and API callers)
+        public static WxApiCaller wxApiCaller = new WxApiCaller();
+        private static Dictionary<string, WxApiCaller> m_hWxApiCallers = new Dictionary<string, WxApiCaller>();
+        /// <summary>
+        /// WxAppId----EsWxMp
+        /// </summary>
+        public static Dictionary<string, EsWxMp> m_hWxMps = new Dictionary<string, EsWxMp>();
 
         public static ESServerInfo ServerInfo { get { return m_oServerInfo; } set { m_oServerInfo = value; } }
         public static CESTypeConnState StaticConn { get { return m_oStaticConn; } }
@@ -79,6 +88,58 @@ namespace ObmeNix.Models
             //钉钉企业管理
             m_oDingApps.Connect(m_oStaticConn);     //** 用 系统数据库 连接取
             m_oDingApps.GetAll();
+
+            //微信公众号 (the official accounts, when a host is set)
+            if (string.IsNullOrEmpty(m_oServerInfo.Host)) return;
+            if (!string.IsNullOrEmpty(m_oServerInfo.DBUserPwdEncryped))
+                BriroDor.Public.EsDbHelper.InitConnStr(m_oServerInfo.DBServer, m_oServerInfo.DBUser, m_oServerInfo.DBUserPwdEncryped);
+            GetAllWxMp();
+        }
+        /// <summary>
+        /// 从数据库加载EsWxMp对象的缓存
+        /// </summary>
+        private static void GetAllWxMp()
+        {
+            EsWxMpManager mgr = new EsWxMpManager();
+            var oWxMps = mgr.GetAll();
+            if (oWxMps != null)
+            {
+                foreach (EsWxMp oMp in oWxMps)
+                {
+                    AddWxMp(oMp);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Re-adding a WxAppId replaces the earlier entry, so the last one loaded wins.
+        /// </summary>
+        public static void AddWxMp(EsWxMp wxMp)
+        {
+            if (m_hWxMps.ContainsKey(wxMp.WxAppId))
+            {
+                m_hWxMps.Remove(wxMp.WxAppId);
+            }
+            m_hWxMps.Add(wxMp.WxAppId, wxMp);
+        }
+
+        /// <summary>
+        /// This returns nothing and stores its result in the shared wxApiCaller field, which
+        /// callers read afterwards. It throws KeyNotFoundException if WxAppId is not in m_hWxMps.
+        /// </summary>
+        public static void GetWxApiCaller(string WxAppId)
+        {
+            EsWxMp oMp = (EsWxMp)m_hWxMps[WxAppId];
+            // A caller built once is reused, so replacing the account with AddWxMp does not change
+            // an existing caller's secret or token.
+            if (m_hWxApiCallers.ContainsKey(WxAppId))
+            {
+                wxApiCaller = m_hWxApiCallers[WxAppId];
+                return;
+            }
+            WxApiCaller apiCaller = new WxApiCaller(WxAppId, oMp.WxAppSecret, oMp.Token, oMp.EncodingAESKey);
+            m_hWxApiCallers.Add(WxAppId, apiCaller);
+            wxApiCaller = apiCaller;
         }
         /// <summary>
         /// 获取静态连接 
