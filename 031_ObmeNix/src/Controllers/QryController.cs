@@ -20,6 +20,10 @@ namespace ObmeNix.Controllers
 {
     public class QryController : _BaseController
     {
+        // The session keys of the login's connection (where EsWebCore.AfterLogin keeps it) and of the open query.
+        private const string CURRENT_CONN = ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State;
+        private const string CURRENT_DS = "CURRENT_DS";
+
         public QryController() : base(false)
         {
         }
