@@ -171,7 +171,7 @@ namespace ObmeNix.Controllers
             List<AssUser> lstUser = new List<AssUser>();
 
             CESTypeConnState oConnState = CurrentConnState();
-            ESUsers oESUsers = new ESUsers(oConnState);
+            Models.ESUsers oESUsers = new Models.ESUsers(oConnState);
             lstUser = oESUsers.GetAssUsers(oImpUser, 1);
 
             return lstUser;

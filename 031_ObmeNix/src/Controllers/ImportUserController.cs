@@ -158,7 +158,7 @@ namespace ObmeNix.Controllers
         {
             List<AssUser> assUsers = new List<AssUser>();
             CESTypeConnState oConnState = CurrentConnState();
-            ESUsers esUsers = new ESUsers(oConnState);
+            Models.ESUsers esUsers = new Models.ESUsers(oConnState);
             assUsers=esUsers.GetAssUsers(oImpUser, 0);//为通讯录部门分配通讯录里人员
             return assUsers;
         }
