@@ -76,7 +76,7 @@ namespace ObmeNix.Models
             SelectedESUsers = new ESUsers(st);
             // Only feature levels of 4 and above get the Ding collections; below that they stay
             // null and the Ding methods throw on use.
-            if (ESBasic.LoginInfo.feature >= 4)
+            if (LoginInfo.feature >= 4)
             {
                 m_oDingDepts = new DingDepts(st);
                 m_oSelectedDingDept = new DingDept();
