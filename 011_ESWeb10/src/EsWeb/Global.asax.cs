@@ -18,22 +18,9 @@ using Spire.Xls;
 
 using ESBasic;
 
-using ESDrawing;
-using ESDrawing.Base;
 
-using ESBasic.Helpers;
-using ESPlus.Application.Basic;
-using ESPlus.FileTransceiver;
-using ESPlus.DrawingStyle.ESTranslator;
-using ESPlus.DrawingStyle.Adapter;
-using ESPlus.Atom;
-using ESPlus.Rapid;
 using ESCore;
-using ESDrawing.Element;
 using EsWeb.Utility;
-using EsWeb.Controllers.Api;
-using ClEsNfs;
-using ESMailServerRes;
 using System.Security.Cryptography.X509Certificates;
 using System.Net.Security;
 using System.Web.Http;
@@ -231,7 +218,7 @@ namespace EsWeb
 
             m_iServerValid = CESEnum_ServerValid.succ;
 
-            if (oSyncMsg.Op == CESEnum_Syncop.enum_getaddr)
+            if (oSyncMsg.Op == CESEnum_Syncop.esopRegist)
             {
                 ESDistServer oEsAdderess = new ESDistServer();
 
@@ -500,7 +487,7 @@ namespace EsWeb.Utility
             {
                 // The shared workbook m_oXl is passed in, so it must already be loaded before this
                 // call. Any exception becomes a false result with its message in sErr.
-                if (new ESDrawing.Element.ModGetWebContent()
+                if (new ModGetWebContent()
                     .tmp_createWebContent(ref sCss, shXml, sXml, sFilePath, ref sErr,m_oXl) == false)
                 {
                     return false;

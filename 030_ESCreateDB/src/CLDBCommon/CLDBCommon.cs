@@ -31,6 +31,8 @@ namespace CLDBCommon
         EsGv = MiviBex,
         Report = Web,
         netBI = MiviBex, // MiviBex.Web's spelling
+
+        ObmeNix = Web, // the mobile web site
     }
 
     public enum CESEnum_CompOp
@@ -221,6 +223,8 @@ namespace CLDBCommon
         // The results MiviBex.Web tells apart, under its spellings.
         exceedLimit, exceedLimitWithPwdErr, notBindPhone, notInAllowTime, errPhoneMacthed, notSetEmail,
         errorIpAddr = kLoginIpNotValid, verCodeNotEqual = kloginVerCodeErr,
+        // ObmeNix's spellings.
+        LOGIN_OK = kLoginNoError, NoError = kLoginNoError, NeedPhoneVerify = kloginNeedVerCode, l_errExpired = kLoginPwdExpired,
     }
 
     //登陆方式
@@ -274,6 +278,11 @@ namespace CLDBCommon
         web = logESWeb,
         net = logESBI, // MiviBex.Web's spelling
 
+        // ObmeNix's spellings: the mobile portal on any device, the web, WeChat and DingTalk.
+        FOR_GENERAL = logIESWeb, FOR_PDA = logIESWeb, FOR_PAD = logIESWeb, FOR_PHONE = logIESWeb, mobile = logIESWeb,
+        iPortalWeb = logIESWeb, iPortalWebAndriod = logAndroid, iPortalWebApple = logIOS, IESMonitor = logIESWeb,
+        NORMAL_WEB = logESWeb, PlatformWeb = logESWeb, Wechat = logWx, WxMiniProgram = logWxMini,
+        FOR_DINGMINI = logDing, DingTalk = logDing,
     }
 
     public enum CESEnum_SpecialBaseType : int

@@ -5,15 +5,10 @@ using System.Linq;
 using ObmeNix.Models;
 using ObmeNix.Filters;
 using ESEnum;
-using ESBase.Util;
 using System.Web;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Converters;
 using System.ComponentModel.DataAnnotations;
-using ESEntities;
-using ESBase.Sec;
-using ESBase.Base;
-using ESBase.UDDI;
 
 namespace ObmeNix.Controllers
 {
@@ -176,7 +171,7 @@ namespace ObmeNix.Controllers
             List<AssUser> lstUser = new List<AssUser>();
 
             CESTypeConnState oConnState = CurrentConnState();
-            ESUsers oESUsers = new ESUsers(oConnState);
+            Models.ESUsers oESUsers = new Models.ESUsers(oConnState);
             lstUser = oESUsers.GetAssUsers(oImpUser, 1);
 
             return lstUser;

@@ -10,6 +10,7 @@ namespace ObmeNix.Models
     /// </summary>
     public class ImportUser:ESBaseObj
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         /// <summary>
         /// 公司所有部门
         /// </summary>
@@ -75,7 +76,7 @@ namespace ObmeNix.Models
             SelectedESUsers = new ESUsers(st);
             // Only feature levels of 4 and above get the Ding collections; below that they stay
             // null and the Ding methods throw on use.
-            if (ESBasic.LoginInfo.feature >= 4)
+            if (LoginInfo.feature >= 4)
             {
                 m_oDingDepts = new DingDepts(st);
                 m_oSelectedDingDept = new DingDept();

@@ -15,7 +15,7 @@ namespace ObmeNix.Models
         /// <summary>
         /// 工作示风格列表
         /// </summary>
-        public Dictionary<string, List<Models.MbStyle>> StyleList { get; set; }
+        public Dictionary<string, List<MbStyle>> StyleList { get; set; }
 
         private StyleSetting()
         {
@@ -27,7 +27,7 @@ namespace ObmeNix.Models
         /// </summary>
         /// <param name="appName"></param>
         /// <returns></returns>
-        public List<Models.MbStyle> this[string appName]
+        public List<MbStyle> this[string appName]
         {
             get
             {
@@ -92,13 +92,13 @@ namespace ObmeNix.Models
         {
             // Without a logged-in session this returns the default state, and ReLoad then reads db
             // from that.
-            if (HttpContext.Current.Session[Const.SES_CONN_INFO] == null)
+            if (HttpContext.Current.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State] == null)
             {
                 return default(CESTypeConnState);
             }
             else
             {
-                var conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Current.Session[Const.SES_CONN_INFO];
+                var conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Current.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State];
                 return conn.m_stateForEsCore3;
             }
         }

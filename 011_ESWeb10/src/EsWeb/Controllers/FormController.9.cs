@@ -4,46 +4,25 @@ using System.Linq;
 using System.Web.Http;
 using System.Linq.Expressions;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.WeiXin;
-using ESBasic.Security;
-using ESBasic.ObjectManagement.Trans;
 
 using EsWeb.Models;
 
 using ESBasic.ObjectManagement;
 using System.Data;
 using System.IO;
-using ESBasic.NetworkComponents.Email;
 
 using ClESRule;
-using ESRule;
-using ESDataMapping;
 
-using ESPlus.Security;
-using ESPlus.Security.EsUser54;
 
-using ESPlus.DataTracking;
 
-using ESPlus.Application;
-using ESPlus.Application.Carrier.Client;
 
-using ESFactory;
-using ESFactory.WF;
-using ESFactory.Security;
-using ESFactory.Factory;
-using ESFactory.CoreService;
-using ESFactory.CoreService.ReportService;
 
-using ESPlus.WebDAC.WF;
-using ESPlus.Rapid;
 
 using Newtonsoft.Json;
-using ESPlus.FileSystem;
 
-using ESSecurity.System;
 
 using NPOI.HPSF;
+using Util = EsWeb.Models.Util;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;
@@ -53,7 +32,6 @@ using NPOI.XWPF.UserModel;
 using NPOI.OpenXmlFormats.Dml.WordProcessing;
 
 using CLDBCommon;
-using ESPlus.Application.Form;
 using System.Threading;
 using NPOI.SS.Util;
 

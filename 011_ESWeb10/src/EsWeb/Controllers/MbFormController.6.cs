@@ -17,22 +17,14 @@ using ESCore;
 
 using EsWeb;
 using EsWeb.Models;
-using EsWeb.Models.Layout;
-using ESDm;
-using ESCal;
 using ESWeb10;
-using ESSSO;
+using DataTable = System.Data.DataTable;
 using ClESRule;
-using EsWeb.Filters;
 using EsWeb.Utility;
-using EsWeb.Services;
-using ESStatistics;
 
 namespace EsWeb.Controllers
 {
-    [Auth]
-    [ValidateInput(false)]
-    public class MbFormController : MbFormBaseController
+    public partial class MbFormController : MbFormBaseController
     {
         /// <summary>
         /// 设置所有Dt的auth，状态字段，删除掉Dt中多余的字段
@@ -165,11 +157,11 @@ namespace EsWeb.Controllers
                     if (atchFld != null)
                     {
                         attachFlds.Add(new { id = atchFld.Id, name = atchFld.Name, baseType = atchFld.BaseType, specialBaseType=atchFld.SpecialBaseType });
-                        if (atchFld.BaseType == CESEnum_BaseType.PIC)
+                        if (atchFld.BaseType == CESEnum_BaseType.esBaseTypePic)
                         {
                             attachPicFlds.Add(col.ColumnName);
                         }
-                        if (atchFld.BaseType == CESEnum_BaseType.FILE)
+                        if (atchFld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                         {
                             attachFileFlds.Add(col.ColumnName);
                         }
@@ -177,11 +169,11 @@ namespace EsWeb.Controllers
                 }
                 else
                 {
-                    if (fld.BaseType == CESEnum_BaseType.PIC)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                     {
                         attachPicFlds.Add(col.ColumnName);
                     }
-                    if (fld.BaseType == CESEnum_BaseType.FILE)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                     {
                         attachFileFlds.Add(col.ColumnName);
                     }
@@ -201,7 +193,7 @@ namespace EsWeb.Controllers
             var fileRcs = new List<string>();
             var locPks = new List<string>();
             bool showLocation = false;
-            if (inventoryList.ShowType == Enum_MbInventoryShowType.MapMode && inventoryList.LocFldId > 0)
+            if (inventoryList.ShowType == Enum_MbInventoryShowType.Map && inventoryList.LocFldId > 0)
             {
                 showLocation = true;
             }
@@ -303,7 +295,7 @@ namespace EsWeb.Controllers
                 var mbScRepo = new MbScenarioRepository(this.st);
                 // The print scenario is looked up by the scenario's link id. When none exists, the
                 // current scenario is used, so printing still returns a form.
-                sce = mbScRepo.GetOne(sce.LinkId, Enum_ScenarioType.PrtScenario, 0);
+                sce = mbScRepo.GetOne(sce.LinkId, Enum_ScenarioType.PrintStyle, 0);
                 if (sce == null)
                 {
                     sce = curFm.MbScenarioObj;
@@ -327,7 +319,7 @@ namespace EsWeb.Controllers
             var ranges = rangeRepo.GetAll(sce.ScenarioId);
 
             // A print scenario gets the fixed tab key "_prt"; any other scenario uses its TId.
-            output.Add(new { ranges = InitRanges(ranges, rtTs, curFm, condTriggers, repo_chart), tabPageKey = (sce.ScenarioType == Enum_ScenarioType.PrtScenario) ? "_prt" : sce.TId.ToString(), showType = sce.ShowType, fmkey = curFm.MbFormProp.kk });
+            output.Add(new { ranges = InitRanges(ranges, rtTs, curFm, condTriggers, repo_chart), tabPageKey = (sce.ScenarioType == Enum_ScenarioType.PrintStyle) ? "_prt" : sce.TId.ToString(), showType = sce.ShowType, fmkey = curFm.MbFormProp.kk });
             showType = (int)sce.ShowType;
 
             return this.Api(new
@@ -413,7 +405,7 @@ namespace EsWeb.Controllers
                             this.EchoError(repo_tree);
                         }
                         int lastLayer = 0;
-                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, out lastLayer, "", "", this.thisConn.localDba))
+                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, ref lastLayer, "", "", this.thisConn.localDba))
                         {
                             this.EchoError(repo_tree);
                         }
@@ -428,7 +420,7 @@ namespace EsWeb.Controllers
                     }//if (sf.TreeId != 0)
 
                     // 代码下拉
-                    if (sf.BaseType != (int)CESEnum_BaseType.TEXT)
+                    if (sf.BaseType != (int)CESEnum_BaseType.esBaseTypeString)
                     {
                         // A non-text code field that shows its codes sends only its definition
                         // with no values. A code field shown by list name falls through to the
@@ -447,7 +439,7 @@ namespace EsWeb.Controllers
                     } 
                 }
 
-                if (fld.UseText || sf.BaseType == (int)CESEnum_BaseType.TEXT)
+                if (fld.UseText || sf.BaseType == (int)CESEnum_BaseType.esBaseTypeString)
                 {
                     IESRecordset rcd = null;
                     var ru = new cRuleAgent();
@@ -457,7 +449,7 @@ namespace EsWeb.Controllers
                     // column of distinct values.
                     slist.ClearListFld();
                     slist.AddListFld(sf);
-                    slist.GrpType = CESEnum_ListGrpType.Dtl;
+                    slist.GrpType = CESEnum_ListGrpType.GrpOther;
                     slist.Distinct = true;
                     slist.Ds.UseIsNull = true;
                     var spec = slist.GetSql(this.st);
@@ -593,7 +585,7 @@ namespace EsWeb.Controllers
                 }
                 if (!fld.UseText)
                 {
-                    if (rf.StdType == CESEnum_StdType.Tree)
+                    if (rf.StdType == CESEnum_StdType.stdTree)
                     {
                         var repo_tree = new ESStdTreeRepo();
                         repo_tree.Connect(this.st);
@@ -603,7 +595,7 @@ namespace EsWeb.Controllers
                             this.EchoError(repo_tree);
                         }
                         int lastLayer = 0;
-                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, out lastLayer, "", "", this.thisConn.localDba))
+                        if (!repo_tree.CreateLocalData(this.thisConn.localDBKey, tree, ref lastLayer, "", "", this.thisConn.localDba))
                         {
                             this.EchoError(repo_tree);
                         }
@@ -616,7 +608,7 @@ namespace EsWeb.Controllers
                         });
                         continue;
                     }
-                    if (rf.StdType == CESEnum_StdType.Dropdown)
+                    if (rf.StdType == CESEnum_StdType.stdDropdown)
                     {
                         var repo_dd = new ESStdDropdownRepo();
                         repo_dd.Connect(this.st);
@@ -648,7 +640,7 @@ namespace EsWeb.Controllers
                         continue;
                     }
 
-                    if (rf.StdType == CESEnum_StdType.List)
+                    if (rf.StdType == CESEnum_StdType.stdList)
                     {
                         // ListFill holds mappings of the form "source->target". Commas are put
                         // around it so "->" + fId + "," matches only the whole target id; for
@@ -665,7 +657,7 @@ namespace EsWeb.Controllers
                                 this.EchoError(repo_list);
                             }
                             int rgconn = 0;
-                            CLDBCommon.IESRecordset rcd = repo_list.Execute(slist, out rgconn, 0, 1);
+                            CLDBCommon.IESRecordset rcd = repo_list.Execute(slist, ref rgconn, 0, 1);
                             if (rcd == null)
                             {
                                 this.EchoError(repo_list);
@@ -696,7 +688,7 @@ namespace EsWeb.Controllers
 
                     // A non-text field without a tree, dropdown or mapped list sends only its
                     // definition.
-                    if (rf.BaseType != CESEnum_BaseType.TEXT)
+                    if (rf.BaseType != CESEnum_BaseType.esBaseTypeString)
                     {
                         data.Add(new
                         {
@@ -710,7 +702,7 @@ namespace EsWeb.Controllers
                 }
                 // Free text fields, or fields where the filter asks for text, get the distinct
                 // values of the column from its table, including null.
-                if (fld.UseText || rf.BaseType==CESEnum_BaseType.TEXT)
+                if (fld.UseText || rf.BaseType==CESEnum_BaseType.esBaseTypeString)
                 {
                     var ru = new cRuleQry();
                     ru.Dts = rf.DtName;
@@ -786,7 +778,7 @@ namespace EsWeb.Controllers
 
                 // FLOW fields are treated like text and always get a value list, even when UseText
                 // is off.
-                if (f.BaseType != CESEnum_BaseType.TEXT && !fld.UseText && f.BaseType != CESEnum_BaseType.FLOW)
+                if (f.BaseType != CESEnum_BaseType.esBaseTypeString && !fld.UseText && f.BaseType != CESEnum_BaseType.esBaseTypeNText)
                 {
                     data.Add(new
                     {

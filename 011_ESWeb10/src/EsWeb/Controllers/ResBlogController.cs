@@ -13,7 +13,6 @@ using System.Web.Http.Routing;
 using EsWeb.Models;
 using EsWeb.Utility;
 
-using EsDataRule;
 using System.Web.Security;
 using System.Web.Mvc;
 
@@ -22,7 +21,7 @@ using System.Web.Mvc;
 namespace EsWeb.Controllers
 {
     [MobileDgn(Roles = "Admin,Designer")]
-    public class ResBlogController : iESWebBaseApiController
+    public class ResBlogController : BaseApiController
     {
         public ApiResult GetList()
         {
@@ -36,7 +35,7 @@ namespace EsWeb.Controllers
                 ret[i].OrdNum = i + 1;
                 if (!string.IsNullOrWhiteSpace(ret[i].Img))
                 {
-                    ret[i].Img = ServerFilePathToUrl(ret[i].Img, false);
+                    ret[i].Img = Util.MakeRelative(ret[i].Img);
                 }
             }
             if (!string.IsNullOrWhiteSpace(kind))
@@ -67,7 +66,7 @@ namespace EsWeb.Controllers
             ResBlog v = rp.GetOne(resId);
             if (!string.IsNullOrWhiteSpace(v.Img))
             {
-                v.Img = ServerFilePathToUrl(v.Img, false);
+                v.Img = Util.MakeRelative(v.Img);
             }
             return Api(new {
                 Body = v.Body,

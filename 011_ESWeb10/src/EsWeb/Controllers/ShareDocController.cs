@@ -1,12 +1,6 @@
-using ClCalCln1;
-using ClControl;
-using ClOffice;
-using ESCal.Utils;
-using ESCalWeb.Common;
 using EsWeb.Models;
 using EsWeb.Utility;
 using Newtonsoft.Json;
-using Sharedll;
 using System;
 using System.Linq;
 using System.Web;
@@ -63,7 +57,7 @@ namespace EsWeb.Controllers
             }
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(st);
-            cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.rtId, false, false);
+            cTmp tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esByRt, false, false);
             if (tmp == null)
             {
                 EchoError(tmpRepo);

@@ -12,26 +12,14 @@ using System.DirectoryServices;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
 using NPOI.XSSF.UserModel;
-using wxCrypt;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Converters;
 using System.Text.RegularExpressions;
-using ESSms;
-using ESMail;
-using ESIm;
-using ESBackup;
 using System.Threading;
 using System.Threading.Tasks;
-using ESNfs;
-using CoESDBWrapperLib;
 using System.Data.SqlClient;
-using CDBAccessorEsApp;
-using ESAutoTask;
-using ESBI;
-using ESLogBKPlan;
 using EsWeb.Models;
-using jnamespace;
 using EsWeb.Utility;
 using ESCore;
 
@@ -232,7 +220,7 @@ namespace EsWeb.Controllers
                 t.AppName,
                 dbExists = oIDBM.CheckDbExists(t.Db),
                 dbPath = Path.Combine(sBakPath,string.Format(sFileName,t.Db)),
-                btn1 = File.Exists(Path.Combine(sBakPath,string.Format(sFileName,t.Db)))
+                btn1 = System.IO.File.Exists(Path.Combine(sBakPath,string.Format(sFileName,t.Db)))
             });
 
             return Api(new{
@@ -474,7 +462,7 @@ namespace EsWeb.Controllers
                         {   oApp.AppId,
                             oApp.AppName,
                             oApp.Db,
-                            path = File.Exists(sNFSCfgPath)?sNFSCfgPath:""
+                            path = System.IO.File.Exists(sNFSCfgPath)?sNFSCfgPath:""
                         });
                     }
                 }
@@ -1271,7 +1259,7 @@ namespace EsWeb.Controllers
                 syncset.DB = oApp.Db;
             }
 
-            if(syncset.SyncRole == CESEnum_SyncRole.Dist) //Dist服务器
+            if(syncset.SyncRole == CESEnum_SyncRole.Publisher) //Dist服务器
             {
                 var tid = new Thread(new ThreadStart(() =>
                 {
@@ -1427,10 +1415,10 @@ namespace EsWeb.Controllers
             var oldDistServer = oMS.DistServer;
             oMS.DistServer = oSync.DistServer;
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Week)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
                 schedule.Wks = "0000000";
 
-            if (schedule.Cycle != CESEnum_TimeUnit.Year)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuYear)
                 schedule.Months = "";
 
             if(schedule.TimesOneDay == 1)
@@ -1493,10 +1481,10 @@ namespace EsWeb.Controllers
             SyncHelper oHelper = new SyncHelper(oRepo);
             SyncMsg msg = new SyncMsg();
             if(iSyncId == 0)
-                msg.Op = CESEnum_Syncop.AppReg;
+                msg.Op = CESEnum_Syncop.esopRegist;
             else
             {
-                msg.Op = CESEnum_Syncop.SubUpd;
+                msg.Op = CESEnum_Syncop.esopChangeServerName;
                 msg.SubServerNo = oMS.SubServerNo;
             }
             msg.Db = oMS.DB;
@@ -1688,7 +1676,7 @@ namespace EsWeb.Controllers
             int pageId = ConvertHelper.ToInt32(Request["pageId"]);
             cTmpRepo oTmpRepo = new cTmpRepo();
             oTmpRepo.Connect(thisConn.m_stateForEsCore3,oApp.Db);
-            var tmps = oTmpRepo.GetAll("",cid).ToList().Where(o => o.ObjType == CESEnum_objType.Org).ToList();
+            var tmps = oTmpRepo.GetAll("",cid).ToList().Where(o => o.ObjType == CESEnum_objType.objUnknown).ToList();
 
             return Api(new{
                        tmps
@@ -1736,7 +1724,7 @@ namespace EsWeb.Controllers
                                 RtId = tmp.RtId,
                                 SubServerId = subServerId,
                                 SyncId = syncId,
-                                Direction = CESEnum_SyncDirection.Begin
+                                Direction = CESEnum_SyncDirection.All
                             });
                         }
                         else
@@ -1755,7 +1743,7 @@ namespace EsWeb.Controllers
                             RtId = tmp.RtId,
                             SubServerId = subServerId,
                             SyncId = syncId,
-                            Direction = CESEnum_SyncDirection.Begin
+                            Direction = CESEnum_SyncDirection.All
                         });
                     }//end foreach.
                     if(oSyncSetting.Scopes.ContainsKey(subServerId))
@@ -1821,7 +1809,7 @@ namespace EsWeb.Controllers
                 UserId            = thisConn.m_stateForEsCore3.loginInfo.userId,
                 UserLogin         = thisConn.m_stateForEsCore3.loginInfo.userLogin,
                 UserName          = thisConn.m_stateForEsCore3.loginInfo.userName,
-                LoginType         = CESEnum_LoginType.ESApp,
+                LoginType         = CESEnum_LoginType.logPC,
                 OpenId            = thisConn.m_stateForEsCore3.loginInfo.openId,
                 AuthToken         = Guid.NewGuid().ToString(),
                 AuthTokenExpire   = DateTime.Now.AddHours(4),
@@ -1977,7 +1965,7 @@ namespace EsWeb.Controllers
                             return Api(new{dbManageToolManage = true});
 
                         //数据库管理工具目录(manageTool)无效
-                        if(!File.Exists(Path.Combine(manageTool,DBHelper.GetDumpexeName(dbmsType))))
+                        if(!System.IO.File.Exists(Path.Combine(manageTool,DBHelper.GetDumpexeName(dbmsType))))
                             return Api(new{dbManageToolManageInvalid = true});
                     }
                 }
@@ -2377,7 +2365,7 @@ namespace EsWeb.Controllers
 
             //更新全局设置
             if (oldTimeOut != oSet.TimeOut)
-                Util.SendESMsg(st, CESEnum_IMesop.Global_Config_Changed);
+                Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             //统一应用管理账号
             if(oSet.MaintainUser && consolidatedAccount)
@@ -2439,7 +2427,7 @@ namespace EsWeb.Controllers
             if(!oRepo.SaveSysOpInteval(list))
                 EchoError(oRepo);
 
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Config_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -2503,10 +2491,10 @@ namespace EsWeb.Controllers
         /// <param name="smsCCode"></param>
         /// <param name="maxNum"></param>
         /// <param name="timeSpace"></param>
-        public ApiResult SaveSmsSetting(bool ifUse = false, int smsSenderType = (int)CESEnum_SmsSenderType.http, string sendSmsToUrl ="",
+        public ApiResult SaveSmsSetting(bool ifUse = false, int smsSenderType = (int)CESEnum_SmsSenderType.isSmsHttpPlatform, string sendSmsToUrl ="",
                                         bool encodeUrl = false,
                                         string successFlag = "", [Bind(Prefix="platformInfo")]Dictionary <string, string> platformInfo = null,
-                                        CESEnum_ModemType modemType = CESEnum_ModemType.Wired, string smsCCode = "", int commPort = 0, string settings = "9600,N,8,1",
+                                        CESEnum_ModemType modemType = CESEnum_ModemType.isGSM, string smsCCode = "", int commPort = 0, string settings = "9600,N,8,1",
                                         int handShaking = 0, string regionCode = "", int keepTime = 0, int keepTimeUnit = 0,
                                         int maxNum = 0, int timeSpace = 0,bool smsLogin = false
                                        )
@@ -2519,7 +2507,7 @@ namespace EsWeb.Controllers
             oSet.IfUse                  = ifUse;
             oSet.SmsSenderType          = smsSenderType;
             //写http相关信息
-            if (oSet.SmsSenderType == (int)CESEnum_SmsSenderType.http)
+            if (oSet.SmsSenderType == (int)CESEnum_SmsSenderType.isSmsHttpPlatform)
             {
                 oSet.SendSmsToUrl       = sendSmsToUrl;
                 oSet.SuccessFlag        = successFlag;
@@ -2575,7 +2563,7 @@ namespace EsWeb.Controllers
         /// <param name="platformInfo"></param>
         /// <param name="mobile">测试发送号码</param>
         /// <param name="content">测试发送内容</param>
-        public ApiResult TestSmsPlatform(int smsSenderType = (int)CESEnum_SmsSenderType.http, string sendSmsToUrl="",
+        public ApiResult TestSmsPlatform(int smsSenderType = (int)CESEnum_SmsSenderType.isSmsHttpPlatform, string sendSmsToUrl="",
                                          bool encodeUrl = false,
                                          string successFlag = "", [Bind(Prefix="platformInfo")]Dictionary<string, string> platformInfo = null,
                                          string mobile = "", string content = "")
@@ -2609,7 +2597,7 @@ namespace EsWeb.Controllers
         /// <param name="mobile">接收测试短信手机号码</param>
         /// <param name="content">发送消息</param>
         /// <param name="recv">获取储存的短信</param>
-        public ApiResult TestSmsModem(CESEnum_ModemType modemType = CESEnum_ModemType.Wired,
+        public ApiResult TestSmsModem(CESEnum_ModemType modemType = CESEnum_ModemType.isGSM,
                                         string smsCCode = "", int commPort = 0, string settings ="9600,N,8,1",
                                         int handShaking = 0, string regionCode = "", bool send = false,
                                         string mobile = "", string content="", bool recv = false
@@ -2824,10 +2812,10 @@ namespace EsWeb.Controllers
                 {
                     imSetting = Util.Mixin(oImSetting, new
                         {
-                            client = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.Client),
-                            wx = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.WX),
-                            ding = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.Ding),
-                            fs = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.Fs),
+                            client = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.client),
+                            wx = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.wx),
+                            ding = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.ding),
+                            fs = Pubfunc.CheckImTargetEnable(Global.g_oIni.imTargetEnable, CESEnum_ImQTargetEnable.fs),
                             imRemainingAction = Global.g_oIni.imRemainingAction == 1
                         })
                 }
@@ -2873,13 +2861,13 @@ namespace EsWeb.Controllers
             //即时推送通道
             var imTargetEnable = 0;
             if (client)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.Client;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.client;
             if (wx)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.WX;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.wx;
             if (ding)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.Ding;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.ding;
             if (fs)
-                imTargetEnable += (int)CESEnum_ImQTargetEnable.Fs;
+                imTargetEnable += (int)CESEnum_ImQTargetEnable.fs;
             if (imTargetEnable == 0)
                 imTargetEnable = -1;
             if (client && wx && ding && fs)
@@ -2943,9 +2931,9 @@ namespace EsWeb.Controllers
         {
             if (shareDocUseSSL)
             {
-                if (!File.Exists(shareDocSvrSSLCertFile))
+                if (!System.IO.File.Exists(shareDocSvrSSLCertFile))
                     EchoError(-1, Util.GetString(mRm,"R29129","cert 文件不存在，请重新输入"));
-                if (!File.Exists(shareDocSvrSSLKeyFile))
+                if (!System.IO.File.Exists(shareDocSvrSSLKeyFile))
                     EchoError(-1, Util.GetString(mRm,"R29131","key 文件不存在，请重新输入"));
             }
 
@@ -2992,7 +2980,7 @@ namespace EsWeb.Controllers
             string nginxPath = Path.Combine(esInstallPath, "nginx", "conf", "nginx.conf");
 
             string qzAicString = "";
-            if (File.Exists(qzAicPath))
+            if (System.IO.File.Exists(qzAicPath))
             {
                 TextReader tr = new StreamReader(qzAicPath, Encoding.UTF8);
                 qzAicString = tr.ReadToEnd();
@@ -3069,7 +3057,7 @@ namespace EsWeb.Controllers
             CESType_FilterTaskSche oFilter = new CESType_FilterTaskSche();
             oFilter.StartDate = DateTime.MinValue;
             oFilter.EndDate = DateTime.MinValue;
-            oFilter.TaskType = CESEnum_AutoTaskType.none;
+            oFilter.TaskType = CESEnum_AutoTaskType.Unknown;
 
             switch(type)
             {
@@ -3237,9 +3225,9 @@ namespace EsWeb.Controllers
             oBKPlan.DelNum                          = delNum;
             oBKPlan.DelOld                          = delOld;
             oBKPlan.DelUnit                         = delUnit;
-            if (schedule.Cycle != CESEnum_TimeUnit.Week)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
                 schedule.Wks = "0000000";
-            if (schedule.Cycle != CESEnum_TimeUnit.Year)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuYear)
                 schedule.Months = "";
             if(schedule.TimesOneDay == 1)
             {
@@ -3251,7 +3239,7 @@ namespace EsWeb.Controllers
             if(!oRepo.Save(ref oBKPlan))
                 EchoError(oRepo);
 
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -3270,7 +3258,7 @@ namespace EsWeb.Controllers
                 if(!oRepo.Delete(oBKPlan))
                     return Api(-1,oRepo.ErrNumber + ":" + oRepo.ErrDescription);
             }
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -3364,9 +3352,9 @@ namespace EsWeb.Controllers
             oBKPlan.DelNum                          = delNum;
             oBKPlan.DelOld                          = delOld;
             oBKPlan.DelUnit                         = delUnit;
-            if (schedule.Cycle != CESEnum_TimeUnit.Week)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuWeek)
                 schedule.Wks = "0000000";
-            if (schedule.Cycle != CESEnum_TimeUnit.Year)
+            if (schedule.Cycle != CESEnum_TimeUnit.tuYear)
                 schedule.Months = "";
             if(schedule.TimesOneDay == 1)
             {
@@ -3378,7 +3366,7 @@ namespace EsWeb.Controllers
             if(!oRepo.Save(ref oBKPlan))
                 EchoError(oRepo);
 
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
 
             return Api();
         }
@@ -3432,7 +3420,7 @@ namespace EsWeb.Controllers
                     if(!oRepo.Delete(oBKPlan))
                         EchoError(oRepo);
             }
-            Util.SendESMsg(st, CESEnum_IMesop.Global_Prog_Changed);
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone);
             return Api();
         }
 
@@ -3515,12 +3503,12 @@ namespace EsWeb.Controllers
                 // Img 为当前存储的图片，先拷贝到工作目录，然后进行文件系统的相关操作保持逻辑统一
                 const string logoName = "LoginImage";
                 curLogoPath = st.loginInfo.workDir + Path.DirectorySeparatorChar + logoName + ".png";
-                if(File.Exists(Global.m_oSysSetting.LoginImage))
+                if(System.IO.File.Exists(Global.m_oSysSetting.LoginImage))
                 {
-                    if(File.Exists(curLogoPath))
-                        File.Delete(curLogoPath);
-                    File.Copy(Global.m_oSysSetting.LoginImage, curLogoPath);
-                    File.Delete(Global.m_oSysSetting.LoginImage);
+                    if(System.IO.File.Exists(curLogoPath))
+                        System.IO.File.Delete(curLogoPath);
+                    System.IO.File.Copy(Global.m_oSysSetting.LoginImage, curLogoPath);
+                    System.IO.File.Delete(Global.m_oSysSetting.LoginImage);
                 }
 
                 oldLogoPath = Util.MakeRelative(curLogoPath);
@@ -3563,8 +3551,8 @@ namespace EsWeb.Controllers
 
                 const string logoName = "LoginImage";
                 curLogoPath = st.loginInfo.workDir + Path.DirectorySeparatorChar + logoName + ".png";
-                if(File.Exists(curLogoPath))
-                    File.Delete(curLogoPath);
+                if(System.IO.File.Exists(curLogoPath))
+                    System.IO.File.Delete(curLogoPath);
                 file.SaveAs(curLogoPath);
             }
             Global.m_oSysSetting.LoginNewsUrl = "";
@@ -3615,9 +3603,9 @@ namespace EsWeb.Controllers
 
             bool news, email, sms, sendToAdmin, sendToCreator, sendToOtherAdmin;
 
-            for (int i = (int) CESEnum_AutoTaskType.trigex; i <= (int) CESEnum_AutoTaskType.clockfill; i++)
+            for (int i = (int) CESEnum_AutoTaskType.WfDeadline; i <= (int) CESEnum_AutoTaskType.AutoFill; i++)
             {
-                if (i == (int) CESEnum_AutoTaskType.transfermsg)
+                if (i == (int) CESEnum_AutoTaskType.AppSync)
                     continue;
 
                 news = email = sms = sendToCreator = sendToOtherAdmin = false;
@@ -3721,7 +3709,7 @@ namespace EsWeb.Controllers
         /// <param name="start">开始日期</param>
         /// <param name="end">结束日期</param>
         /// <param name="kw">关键字</param>
-        public ApiResult GetSysLog(int page = 1, int size=0, string sort="", int order = (int)CESEnum_OrdType.DefaultDir,
+        public ApiResult GetSysLog(int page = 1, int size=0, string sort="", int order = (int)CESEnum_OrdType.eOrderByNone,
                                 string type = "", string start="", string end = "",string kw = "" )
         {
             CESType_FilterSysLog oFilter = new CESType_FilterSysLog{
@@ -3760,12 +3748,12 @@ namespace EsWeb.Controllers
             {
                 switch((CESEnum_OrdType)order)
                 {
-                    case CESEnum_OrdType.DefaultDir:
+                    case CESEnum_OrdType.eOrderByNone:
                         break;
-                    case CESEnum_OrdType.Asc:
+                    case CESEnum_OrdType.eOrderByAsc:
                         order_by = sort + " asc";
                         break;
-                    case CESEnum_OrdType.Dec:
+                    case CESEnum_OrdType.eOrderByDesc:
                         order_by = sort + " desc";
                         break;
                 }

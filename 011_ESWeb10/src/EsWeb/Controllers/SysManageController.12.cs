@@ -1,19 +1,10 @@
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.ObjectManagement.Managers;
 using ESCal3;
-using ESDataRepository;
-using ESDataRepository.Repositories;
-using ESPlus.Application.Ctrl.Client;
-using ESPlus.Application.ObjectManagement.Managers;
-using ESPlus.WorkFlow;
 using EsWeb.Utility;
-using ESWorkFlow.Engines;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
-using wxCrypt;
 
 namespace EsWeb.Controllers
 {
@@ -88,7 +79,7 @@ namespace EsWeb.Controllers
             }
             // The clear-cache message is sent once, after the whole loop, so cached task data is
             // refreshed for all the ids together.
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -132,7 +123,7 @@ namespace EsWeb.Controllers
             task.Name = postJson.Name;
             // A schedule whose Cycle is None is stored with HasSche false, so the task can still
             // be saved and run by hand but has no timed run.
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
 
             if (!repo.Save(ref task))
@@ -140,7 +131,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion 定时任务
@@ -228,7 +219,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -263,7 +254,7 @@ namespace EsWeb.Controllers
             }
 
             task.Name = postJson.Name;
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
 
             if (!repo.Save(ref task))
@@ -271,7 +262,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion
@@ -356,7 +347,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -391,7 +382,7 @@ namespace EsWeb.Controllers
             }
 
             task.Name = postJson.Name;
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
 
             if (!repo.Save(ref task))
@@ -399,7 +390,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion
@@ -482,7 +473,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -518,7 +509,7 @@ namespace EsWeb.Controllers
             }
 
             task.Name = postJson.Name;
-            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.None) ? false : true;
+            task.HasSche = (postJson.Schedule.Cycle == CESEnum_TimeUnit.tuNone) ? false : true;
             task.Schedule = postJson.Schedule;
             // RtId is taken from the post on both create and update, so the target template can be
             // changed.
@@ -531,7 +522,7 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
 
-            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(thisConn.m_stateForEsCore3, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
         #endregion
@@ -554,7 +545,7 @@ namespace EsWeb.Controllers
                     EchoError(repo);
                 }
             }
-            Util.SendESMsg(st, CESEnum_IMesop.CLEARCACHE, "", "");//发送清除缓存的消息
+            Util.SendESMsg(st, CESEnum_IMesop.esopNone, "", "");//发送清除缓存的消息
             return Api();
         }
 
@@ -576,7 +567,7 @@ namespace EsWeb.Controllers
             // here and return success without doing anything.
             switch (task.TaskType)
             {
-                case CESEnum_AutoTaskType.AFPlan:
+                case CESEnum_AutoTaskType.AutoFill:
                     ESAFPlanRepo ESAFPlanRepo = new ESAFPlanRepo();
                     ESAFPlanRepo.Connect(st);
                     ESAFPlan Plan=ESAFPlanRepo.GetOnePlan(id);
@@ -591,7 +582,7 @@ namespace EsWeb.Controllers
                         }
                     }
                     break;
-                case CESEnum_AutoTaskType.DataDel:
+                case CESEnum_AutoTaskType.DelData:
                     ESDelTaskRepo ESDelTaskRepo = new ESDelTaskRepo();
                     ESDelTaskRepo.Connect(st);
                     ESDelTask ESDel = null;
@@ -600,17 +591,15 @@ namespace EsWeb.Controllers
                         EchoError(ESDelTaskRepo);
                     }
                     break;
-                case CESEnum_AutoTaskType.FlowReset:
+                case CESEnum_AutoTaskType.WfDeadline:
                     break;
-                case CESEnum_AutoTaskType.FlowSynPerson:
+                case CESEnum_AutoTaskType.AppSync:
                     break;
-                case CESEnum_AutoTaskType.FlowSynWork:
                     break;
-                case CESEnum_AutoTaskType.FormReminder:
+                case CESEnum_AutoTaskType.TmpRmd:
                     break;
-                case CESEnum_AutoTaskType.FormSynRelation:
                     break;
-                case CESEnum_AutoTaskType.RepairRelation:
+                case CESEnum_AutoTaskType.RepairData:
                     cTmpRmdRepo cTmpRmdRepo = new cTmpRmdRepo();
                     cTmpRmdRepo.Connect(st);
                     cTmpRmd cTmpRmd = null;
@@ -620,7 +609,7 @@ namespace EsWeb.Controllers
                         EchoError(cTmpRmdRepo);
                     }
                     break;
-                case CESEnum_AutoTaskType.ResaveReport:
+                case CESEnum_AutoTaskType.Resave:
                     string rcIds = "";
                     ESResaveTaskRepo ESResaveTaskRepo = new ESResaveTaskRepo();
                     ESResaveTaskRepo.Connect(st);
@@ -661,7 +650,6 @@ namespace EsWeb.Controllers
                         EchoError(book.errNumber(), book.errDesc());
                     }
                     break;
-                case CESEnum_AutoTaskType.RepairData:
 
                     ESRepairDataTaskRepo RepairDataTaskRepo = new ESRepairDataTaskRepo();
                     RepairDataTaskRepo.Connect(st);

@@ -10,6 +10,7 @@ namespace EsWeb.Models
     /// </summary>
     public class DingHelper : ESBaseObj, IDingHelper
     {
+        public override CLDBCommon.DBMSTypes DBMSType2 { get; set; }
         public string AccessToken()
         {
             return m_sAccessToken;
@@ -771,7 +772,7 @@ namespace EsWeb.Models
             string errmsg = jo["errmsg"].ToString();
             if (errcode != 0)
             {
-                SetErr(errmsg, errcode, CESEnum_ErrType.db);
+                SetErr(errmsg, errcode, CESEnum_ErrType.DBErr);
                 return false;
             }
 

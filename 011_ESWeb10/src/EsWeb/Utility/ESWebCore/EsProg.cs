@@ -1,15 +1,4 @@
-using ClCaseRule;
-using CLDBSource;
-using CLQuery;
-using CLTableOperator;
 using ESBasic;
-using ESBasic.Pub;
-using EsCoordination;
-using ESDataMapping;
-using ESFileSys;
-using ESFileSys.Attachments.E3FileManager;
-using ESWebCore.EsWorkFlow;
-using ESWF.Variants;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -269,9 +258,9 @@ namespace EsWeb.Utility.ESWebCore
         /// <summary>
         /// Export defaults to Excel, and the work-section prompt defaults to Praise.
         /// </summary>
-        public CESEnum_ExportFileType ExportFileType = CESEnum_ExportFileType.Excel;
+        public CESEnum_ExportFileType ExportFileType = CESEnum_ExportFileType.WordOrExcelOnly;
 
-        public CESEnum_WorkSectionPromptUseType WorkSectionPromptUseType = CESEnum_WorkSectionPromptUseType.Praise;
+        public CESEnum_WorkSectionPromptUseType WorkSectionPromptUseType = CESEnum_WorkSectionPromptUseType.custom;
         public string WorkSectionPromptStyle = "";
 
         public bool EnableShareDoc; //是否启用文件共享

@@ -8,46 +8,24 @@ using System.Text;
 using System.Data;
 using CLDBCommon;
 using ESBasic;
-using ESBasic.Helpers;
-using ESBasic.Loggers;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using ESDataMapping;
-using ESBasic.Extensions;
-using ConditionFormat;
-using ESRul;
-using EsWeb.BLL;
 using System.Security;
 using System.Threading;
 using System.Resources;
 using System.Security.Cryptography.X509Certificates;
-using Excel;
-using Excel.FormulaParse;
-using EsWeb.Utility.ViewUtil;
-using EsWeb.Sms;
 
 using EsWeb.Models;
-using EsWeb.BaseCtrl;
 using ICSharpCode.SharpZipLib.Zip;
 using System.Drawing.Imaging;
-using Interop.CoESDBWrapperLib_x64;
 using Microsoft.VisualBasic;
 using Newtonsoft.Json.Converters;
-using wxCrypt;
 using EsWeb.Utility.Im;                     //isJSON格式验证
 using System.Web;
 using System.Web.Mvc;
-using EsWeb.Utility.ApiResult;
 using System.Collections.Concurrent;
-using EsWeb.Utility.Utils;
-using ConditionFormat.Models;
 
-using EsWeb._63RepWeb.visualWebpart.ExcelServices;
-using EsWeb._63RepWeb.visualWebpart.ExportToBook;
-using EsWeb._63RepWeb.visualWebpart.PivotHelper;
 using EsWeb.Controllers;
-using EsWeb.Utility.Notice;
-using EsWeb.Utility.Plugin;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -291,7 +269,7 @@ namespace EsWeb.Utility.ESWebCore
             // checkout.
             if (!thisBook.IsNew && !thisBook.EnableShareDoc)
             {
-                if (!esMgr_local.CheckoutState(thisBook.RcId, thisBook.WiId, m_conn.loginInfo.sesId, out isMine))
+                if (!esMgr_local.CheckoutState(thisBook.RcId, thisBook.WiId, m_conn.loginInfo.sesId, ref isMine))
                 {
                     errMsg = esMgr_local.ErrDescription;
                     return false;
@@ -323,7 +301,7 @@ namespace EsWeb.Utility.ESWebCore
             if (!saveTempWi && !thisBook.isWps)
             {
                 string sErrInfo = "";
-                oldFile = CreateRcFile(moTpRoot_old, rcFileName, true, out sErrInfo, "", cTmp);
+                oldFile = CreateRcFile(moTpRoot_old, rcFileName, true, ref sErrInfo, "", cTmp);
                 if (!string.IsNullOrEmpty(sErrInfo))
                 {
                     DeleteRcFile(rcFileName);
@@ -345,8 +323,8 @@ namespace EsWeb.Utility.ESWebCore
 
             string newRcId = "";
             string newKk = "";
-            if (!esMgr_local.CaseSave(thisBook.kk, thisBook.RtId, thisBook.RcId, out noStr, out savePrompt,
-                out openIds, out revOpenIds, out newKk, out newRcId, thisBook.IsNew, thisBook.WiId, thisBook.wftId,
+            if (!esMgr_local.CaseSave(thisBook.kk, thisBook.RtId, thisBook.RcId, ref noStr, ref savePrompt,
+                ref openIds, ref revOpenIds, ref newKk, ref newRcId, thisBook.IsNew, thisBook.WiId, thisBook.wftId,
                 thisBook.wftName, saveTempWi, userId, sSaveNfss, thisBook.bWiIsReadOnly, oldFile, location, false, dbAgent, updStack))
             {
                 // A failed save also removes the temporary record file, so the work directory is
@@ -500,7 +478,7 @@ namespace EsWeb.Utility.ESWebCore
                         updInfoList.Add(new tUpdInfo()
                         {
                             Rng = rng,
-                            Bt = CESEnum_BaseType.Bitmap_type,
+                            Bt = CESEnum_BaseType.esBaseTypePic,
                             Val = val,
                             fId = fId,
                             Lock = thisBook.LockSyncData ? true : Util.GetCell(m_oXlBookData.cells, rng.sheetIdx, rng.r1, rng.c1).s == "-1"
@@ -546,7 +524,7 @@ namespace EsWeb.Utility.ESWebCore
                         updInfoList.Add(new tUpdInfo()
                         {
                             Rng = rng,
-                            Bt = CESEnum_BaseType.Link_type,
+                            Bt = CESEnum_BaseType.esBaseTypeLink,
                             Val = val,
                             fId = fId,
                             Lock = thisBook.LockSyncData ? true : Util.GetCell(m_oXlBookData.cells, rng.sheetIdx, rng.r1, rng.c1).s == "-1"
@@ -590,7 +568,7 @@ namespace EsWeb.Utility.ESWebCore
                         return false;
                     }
                     // Temporary saving is allowed for every task kind except collect tasks.
-                    if (task.Flag != CESEnum_wftaskCoManner.Collect)
+                    if (task.Flag != CESEnum_wftaskCoManner.MultiFill)
                     {
                         thisBook.CanSaveTempWi = true;
                     }
@@ -664,7 +642,7 @@ namespace EsWeb.Utility.ESWebCore
             cOpenResult result = new cOpenResult();
             // Users logging in from outside are not shown the view and get the WPS path unless the
             // book is opened for export.
-            bool rightvisible = m_conn.loginInfo.loginType != CESEnum_LoginType.Outside;
+            bool rightvisible = m_conn.loginInfo.loginType != CESEnum_LoginType.logESWeb;
             cESM esMgr_local;
             if (esm == null)
             {
@@ -678,7 +656,7 @@ namespace EsWeb.Utility.ESWebCore
             Boolean iscoi = false;
             // The record is marked open before it is read; a failure here stops the open before
             // any book state is built.
-            if (!esMgr_local.MarkOpen(rcId, wiId, IsReadOnly, out iscoi))
+            if (!esMgr_local.MarkOpen(rcId, wiId, IsReadOnly, ref iscoi))
             {
                 m_err = esMgr_local.ErrInfo;
                 return false;
@@ -692,7 +670,7 @@ namespace EsWeb.Utility.ESWebCore
                 IsLink = isLink,
                 IsNew = false,
                 Visible = rightvisible,
-                isWps = m_conn.loginInfo.loginType == CESEnum_LoginType.Outside ? (!forExport) : false,
+                isWps = m_conn.loginInfo.loginType == CESEnum_LoginType.logESWeb ? (!forExport) : false,
                 
                 
             };
@@ -749,7 +727,7 @@ namespace EsWeb.Utility.ESWebCore
 
             // Values passed from an earlier record or transfer parameters are merged here and may
             // add to the changed fields that later select open rules.
-            ProcTransData_(ref changedFlds, thisBook.RtId, lastKK, out isByPassr, TransPara);
+            ProcTransData_(ref changedFlds, thisBook.RtId, lastKK, ref isByPassr, TransPara);
             Dictionary<int, String> fldIdAndCoordinate = new Dictionary<int, string>();
             if (!thisBook.isWps)
             {
@@ -787,12 +765,12 @@ namespace EsWeb.Utility.ESWebCore
                 String OpenRules = "";
 
                 // 取得打开时需要执行的规则
-                Rules.GetOpenDoRule_(ref m_oRuleQrys, thisBook, tsNode, out OpenRules, changedFlds);
+                Rules.GetOpenDoRule_(ref m_oRuleQrys, thisBook, tsNode, ref OpenRules, changedFlds);
                 if (OpenRules.Length > 0)
                 {
                     // Open rules run as a page load when the book is visible and as autofilling
                     // when it is not.
-                    ApplyRules(thisBook.Visible ? "PageLoad" : "autofilling", new List<String>(OpenRules.Split(',')));
+                    ApplyRules(thisBook.Visible ? "PageLoad" : "autofilling", new List<String>(OpenRules.Split(',')), null);
                 }
                
             }

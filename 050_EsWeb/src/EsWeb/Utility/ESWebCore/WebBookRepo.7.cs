@@ -10,18 +10,10 @@ using System.Xml;
 
 using System.Drawing.Imaging;
 
-using ECM7Design;
 using CLDBCommon;
 
-using ESSearch.BLL;
 using EsWeb.Models;
-using ESBP.BLL;
-using ESBP.Utility;
 using System.Xml.XPath;
-using cpXlCaseBook;
-using ESBP.Util;
-using ESBP.Enum;
-using ESBP.ClientServerCommon;
 
 namespace EsWeb.Utility.ESWebCore
 {
@@ -60,9 +52,9 @@ namespace EsWeb.Utility.ESWebCore
         {
             if (!thisBook.Visible) return;
 
-            if (mbfunc.WaterMarkingUseType != CESEnum_WaterMarkingUseType.wmutTemplate) return;
+            if (mbfunc.WaterMarkingUseType != CESEnum_WaterMarkingUseType.system) return;
             if (mbfunc.ESWaterMarking == null) return;
-            if (mbfunc.ESWaterMarking.UseFor != CESEnum_WaterMarkingUseFor.wmuBrowsePreProcess) return;
+            if (mbfunc.ESWaterMarking.UseFor != CESEnum_WaterMarkingUseFor.App) return;
 
             // Only watermarks whose use range includes "2" mark cells.
             if (mbfunc.WaterMarkingUseRange.IndexOf("2") < 0) return; //未指定范围
@@ -199,13 +191,12 @@ namespace EsWeb.Utility.ESWebCore
                 xData = ndFd.ParentNode;
                 switch ((CESEnum_TabStyle)Util.GetAttributeInt(xData, "s", 0))
                 {
-                    case CESEnum_TabStyle.tstLinear:
+                    case CESEnum_TabStyle.byRow:
                         r2 = Util.GetAttributeInt(ndFd, "r2", 0);
                         break;
-                    case CESEnum_TabStyle.tstCrosswise:
+                    case CESEnum_TabStyle.cross:
                         c2 = Util.GetAttributeInt(ndFd, "c2", 0);
                         break;
-                    case CESEnum_TabStyle.tstTable:
                         switch (Util.GetAttributeInt(ndFd, "hm", 0))//根据填入数据的方式判断取值.统一：行-r1,列-c1.
                         {
                             case 0:
@@ -220,7 +211,7 @@ namespace EsWeb.Utility.ESWebCore
                                 break;
                         }
                         break;
-                    case CESEnum_TabStyle.tstSingle:
+                    case CESEnum_TabStyle.simple:
                         break;
                 }
                 for (r = r1; r <= r2; r++)
@@ -425,7 +416,7 @@ namespace EsWeb.Utility.ESWebCore
                             }
                         }
                     }
-                    if (xt.Style != CESEnum_TabStyle.tstSingle)  //若为单一值，不显示检查非空时的rn,值.
+                    if (xt.Style != CESEnum_TabStyle.simple)  //若为单一值，不显示检查非空时的rn,值.
                     {
                         if (!ValidNotNull_n(ref xt, ref xf, ref pp, ref errSpec, rnrng, cnrng))
                         {
@@ -436,7 +427,7 @@ namespace EsWeb.Utility.ESWebCore
                             }
                         }
                     }
-                    else if (xt.Style == CESEnum_TabStyle.tstSingle)
+                    else if (xt.Style == CESEnum_TabStyle.simple)
                     {
                         if (!ValidNotNull_1(ref xt, ref xf, ref pp, ref errSpec))
                         {
@@ -488,7 +479,7 @@ namespace EsWeb.Utility.ESWebCore
             string sql = "";
             cESParams Params = new cESParams();
             Params.SetText(0, "kk", thisBook.kk, false, false, null);
-            if (t.Style != CESEnum_TabStyle.tstTable)
+            if (t.Style != CESEnum_TabStyle.byRow)
             {
                 sql = "select rn from " + t.LocalName + " where kk=@kk and ";
                 if (rnrng != "*")
@@ -530,20 +521,20 @@ namespace EsWeb.Utility.ESWebCore
                 // A picture or attachment column can be empty while its content sits in case_pic
                 // or case_link. The query is therefore rerun, and only rows with no non-empty
                 // linked entry are reported.
-                if (fld.BaseType == CESEnum_BaseType.ftPic || fld.BaseType == CESEnum_BaseType.ftAnnex)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                 {
                     // The first recordset is disposed here because rset is reassigned; the using
                     // block below disposes whichever one is current.
                     rset.Dispose();
-                    string rc = t.Style != CESEnum_TabStyle.tstTable ? "rn" : "rn,cn";
-                    string tab_name = fld.BaseType == CESEnum_BaseType.ftPic ? "case_pic" : "case_link";
-                    string wnot =fld.BaseType == CESEnum_BaseType.ftPic ? "(path<>'' or fromNo<>'')" : "(path<>'' or fromNo<>'' or no<>'')";
+                    string rc = t.Style != CESEnum_TabStyle.byRow ? "rn" : "rn,cn";
+                    string tab_name = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
+                    string wnot =fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "(path<>'' or fromNo<>'')" : "(path<>'' or fromNo<>'' or no<>'')";
                     // A linked entry stores its sheet row, so rn is shifted by the field's top
                     // row. For example, with r1 = 5, rn 3 matches r = 7. In crosswise style the
                     // shift is taken from c1 instead.
                     int offsetR = fld.Rng.r1 - 1;
                     int offsetC = fld.Rng.c1 - 1;
-                    if (t.Style == CESEnum_TabStyle.tstCrosswise)
+                    if (t.Style == CESEnum_TabStyle.cross)
                     {
                         offsetR = fld.Rng.c1 - 1;
                     }
@@ -553,7 +544,7 @@ namespace EsWeb.Utility.ESWebCore
                         sql += " and rn in (" + rnrng + ") ";
                     }
                     sql += " and not exists (select 1 from " + tab_name + " where kk=" + t.LocalName + ".kk and " + wnot + " and r=" + t.LocalName + ".rn + " + offsetR;
-                    if (t.Style == CESEnum_TabStyle.tstTable)
+                    if (t.Style == CESEnum_TabStyle.byRow)
                     {
                         sql += " and c=" + t.LocalName + ".cn + " + offsetC;
                     }
@@ -582,15 +573,15 @@ namespace EsWeb.Utility.ESWebCore
                         // field's top-left cell. Linear style moves down the rows, crosswise moves
                         // across the columns, and table style moves in both directions.
                         m = Convert.ToInt32(rset.get_fields(0, 1)) - 1;
-                        if (t.Style == CESEnum_TabStyle.tstTable)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             k = Convert.ToInt32(rset.get_fields(1, 1)) - 1;
                         }
-                        if (t.Style == CESEnum_TabStyle.tstLinear)
+                        if (t.Style == CESEnum_TabStyle.byRow)
                         {
                             r = fld.Rng.r1 + m;
                         }
-                        else if (t.Style == CESEnum_TabStyle.tstCrosswise)
+                        else if (t.Style == CESEnum_TabStyle.cross)
                         {
                             c = fld.Rng.c1 + m;
                         }
@@ -625,6 +616,7 @@ namespace EsWeb.Utility.ESWebCore
             return bRes;
         }
         //extract 1 XlField unNull . in local all()
+#if false // copy: the built one stands in 011_ESWeb10
         private bool ValidNotNull_1(ref XlTable t, ref XlField fld, ref string pp, ref ArrayList errSpec)
         {
             cESParams Params = new cESParams();
@@ -645,11 +637,11 @@ namespace EsWeb.Utility.ESWebCore
             }
             if (bNotNull)
             {
-                if (fld.BaseType == CESEnum_BaseType.ftPic || fld.BaseType == CESEnum_BaseType.ftAnnex)
+                if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                 {
-                    string caseTable = fld.BaseType == CESEnum_BaseType.ftPic ? "case_pic" : "case_link";
+                    string caseTable = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? "case_pic" : "case_link";
                     sql = "select count(*) from " + caseTable + " where kk=@kk and rtfId=" + fld.fldId;
-                    if (fld.BaseType == CESEnum_BaseType.ftPic)
+                    if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                         sql += " and (path<>'' or fromNo<>'') " ;
                     else
                         sql += " and (path<>'' or fromNo<>'' or no<>'') ";
@@ -691,11 +683,13 @@ namespace EsWeb.Utility.ESWebCore
             errSpec.Add(fvalue);
             return false;
         }
+#endif
         #endregion
 
         #region ===========received from CaseBookMgr2_AfterSave.cs====================
 
         //取得填充属性，包括保存前自动编号的字段
+#if false // copy: the built one stands in 011_ESWeb10
         private void Case_FillPropFromLocal1()
         {
             cESParams Params = new cESParams();
@@ -723,6 +717,8 @@ namespace EsWeb.Utility.ESWebCore
                 }
             }
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public void CalFormulasOnAutoIdsBeforeSave(ArrayList resArrV)
         {
 
@@ -746,7 +742,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     XlTable xt = xf.Parent;
                     // Single-value tables are left out of the list of table names passed on.
-                    if(xt.Style!=CESEnum_TabStyle.tstSingle)
+                    if(xt.Style!=CESEnum_TabStyle.simple)
                     {
                         Pubfunc.f_appItemToList(xt.LocalName, ref nm, ",", false);
                     }  
@@ -782,11 +778,13 @@ namespace EsWeb.Utility.ESWebCore
                 resArrV.AddRange(mhResult.Values);
             }
         }
+#endif
 
         #endregion
 
         #region =====data validation==========app.cs================
 
+#if false // copy: the built one stands in 011_ESWeb10
         public void AppDataValidation(ref Dictionary<string, Dictionary<string, object>> arrResult)
         {
             Dictionary<string, ESWebDv> m_oDvList = m_oWebContentHelper.GetAllDvs(thisBook.kk);
@@ -806,7 +804,9 @@ namespace EsWeb.Utility.ESWebCore
                     }
                 }
         }
+#endif
         //当单元格变化时触发,更新dv状态
+#if false // copy: the built one stands in 011_ESWeb10
         public void CalDataValidation(ref Dictionary<string, Dictionary<string, object>> arrResult, int sh, int r, int c , string newVal =null)
         {
             // A cell without a validation leaves the result unchanged.
@@ -815,11 +815,13 @@ namespace EsWeb.Utility.ESWebCore
                 return;
             moCalculator.calDataValidation(xDV, ref arrResult, newVal);
         }
+#endif
         #endregion
 
         #region === original from Sign.cs in CasePlanFrm 批量拖入的签名信息在thisbook上有 SaveSign, 
 
         // 保存用户批量信息 
+#if false // copy: the built one stands in 011_ESWeb10
         public bool SaveSign()
         {
             // Existing signatures for this record are loaded only once and then reused on later
@@ -889,10 +891,12 @@ namespace EsWeb.Utility.ESWebCore
             }
             return true;
         }
+#endif
 
         #endregion
 
         #region ==== onSendMailFromServer,  =========original from Form1 ==
+#if false // copy: the built one stands in 011_ESWeb10
         public cRuleInsDTs GetRulesMail(CESType_FilterRule filter)
         {
             cRuleInsDTRepo ruleIns = new cRuleInsDTRepo();
@@ -904,7 +908,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return mailRules;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         public string CreateRcFile(XmlElement moTpRootOld,string rootPath, bool saveCase, ref string err, string ruleIds, cTmp cTmp = null, bool returnWi = false)
         {
             cTmpRepo objTmp = new cTmpRepo();
@@ -990,6 +996,8 @@ namespace EsWeb.Utility.ESWebCore
             }
             return rcfileTmp;
         }
+#endif
+#if false // copy: the built one stands in 011_ESWeb10
         public void DeleteRcFile(string rootPath)
         {
             if (Directory.Exists(rootPath))
@@ -998,10 +1006,13 @@ namespace EsWeb.Utility.ESWebCore
                 Directory.Delete(rootPath, true);
             }
         }
+#endif
         #endregion
+#if false // copy: the built one stands in 011_ESWeb10
         public static void CheckInBook(ConnInfo thisConn, CaseBookInfo thisBook, bool removeBookFromSession = true)
         {
             CheckInBook(thisConn.m_stateForEsCore3, thisBook, removeBookFromSession, thisConn.localDba);
         }
+#endif
     }
 }

@@ -18,6 +18,7 @@ namespace EsWeb.Utility.ESWebCore
     {
         #region 静态方法
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 先解挂工单，然后删除session
         /// </summary>
@@ -107,7 +108,9 @@ namespace EsWeb.Utility.ESWebCore
 
             #endregion
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 删除所有工单表数据
         /// </summary>
@@ -125,7 +128,9 @@ namespace EsWeb.Utility.ESWebCore
                 conn.DeleteTable(tableName, condParams);
             }
         }
+#endif
         
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 根据当前域的附件情况绑定关联的字段
         /// </summary>
@@ -155,7 +160,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 string val = "";
                 int hh = bdFld.sheetId - 1;
-                int rr = bdFld.Parent.Style == CESEnum_TabStyle.Horizontal ? r : bdFld.Rng.r1;
+                int rr = bdFld.Parent.Style == CESEnum_TabStyle.byRow ? r : bdFld.Rng.r1;
                 int cc = bdFld.Parent.Style == CESEnum_TabStyle.Free ? c : bdFld.Rng.c1;
                 bool changed = false;
 
@@ -239,11 +244,11 @@ namespace EsWeb.Utility.ESWebCore
             #region Trigger rules Apply
             if (lstProbFids.Count > 0) //由于在胶卷处拍照后马上执行规则后，在图片域相关的规则会获取不到图片值（下面按2.0移动端的处理，增加了这段代码）
             {
-                bool needOldRng = fld.Parent.Style != CESEnum_TabStyle.Vertical;
+                bool needOldRng = fld.Parent.Style != CESEnum_TabStyle.byCol;
                 XlRng oldRngChanged = needOldRng ? new XlRng() : null; //变化前的值rng（横/自由表按横行/竖行进行横/纵向查找-可根据此rng赋上“值前”值；竖表中按行进行横向查找-不需要用到）
                 if (oldRngChanged != null)
                 {
-                    if (fld.Parent.Style == CESEnum_TabStyle.Horizontal)
+                    if (fld.Parent.Style == CESEnum_TabStyle.byRow)
                         oldRngChanged.SetRng(fld.Rng.r1, fld.Parent.Rng.c1, fld.Rng.r2, fld.Parent.Rng.c2, fld.Parent.SheetId);
                     if (fld.Parent.Style == CESEnum_TabStyle.Free)
                         oldRngChanged.SetRng(fld.Parent.Rng.r1, fld.Rng.c1, fld.Parent.Rng.r2, fld.Rng.c2, fld.Parent.SheetId);
@@ -286,7 +291,9 @@ namespace EsWeb.Utility.ESWebCore
             #endregion
             return null;
         }
+#endif
         
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 保存照片资料
         /// </summary>
@@ -335,7 +342,9 @@ namespace EsWeb.Utility.ESWebCore
             
             m_oLocalDba.InsertTable(fileTabName, args);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取关联URL联动的选项型URL字段值
         /// </summary>
@@ -345,7 +354,7 @@ namespace EsWeb.Utility.ESWebCore
             string condSql = fld.OpCondSpecLinkRt;
 
             XlRng oldRngChanged = null;
-            if (tab.Style != CESEnum_TabStyle.Vertical)
+            if (tab.Style != CESEnum_TabStyle.byCol)
             {
                 oldRngChanged = new XlRng();
                 oldRngChanged.SetRng(r, c, r, c, tab.SheetId);
@@ -360,7 +369,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 Rules rules = new Rules(this, m_conn);
                 string varStr = oRuleAgent.getRepVar(condSql);
-                rules.Rule_GetRepVar( varStr, fld.RttId, tab.Style != CESEnum_TabStyle.Vertical, oldRngChanged);
+                rules.Rule_GetRepVar( varStr, fld.RttId, tab.Style != CESEnum_TabStyle.byCol, oldRngChanged);
             }
 
 
@@ -376,7 +385,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return fld.FldLinks.Item(fldLinkId);
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取关联URL联动的文件路径URL字段值
         /// </summary>
@@ -387,7 +398,9 @@ namespace EsWeb.Utility.ESWebCore
             string para = string.Join("", linkPara.Select(t => { return t.fld + t.val; }));
             return rtLink.LinkToUrl+para;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取关联URL联动的URL字段值
         /// </summary>
@@ -436,7 +449,9 @@ namespace EsWeb.Utility.ESWebCore
                 return rtUrl + "&" + paraText;
             #endregion
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         /// <summary>
         /// 获取传给翻译组件的参数
         /// </summary>
@@ -463,7 +478,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return dicParams;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal object[,] GetFldLinkParamArr(List<LinkPara> linkParams)
         {
             object[,] arrParamValue = new object[6, linkParams.Count];
@@ -478,7 +495,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return arrParamValue;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal List<LinkPara> GetFldLinkParam(ESRtFldLink rtLink, int r, int c)
         {
             ESRtTables rtTables = this.rtTables;
@@ -535,7 +554,9 @@ namespace EsWeb.Utility.ESWebCore
             }
             return linkParams;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal string GetVal(ESRtField f, CESEnum_TabStyle style, int r, int c)
         {
             int rr = r; int cc = c; int sheetIdx = f.SheetId - 1;
@@ -545,12 +566,12 @@ namespace EsWeb.Utility.ESWebCore
             if (xnFld == null)
                 return string.Empty;
 
-            if (style == CESEnum_TabStyle.Vertical) 
+            if (style == CESEnum_TabStyle.byCol) 
             {
                 rr = Util.GetAttributeInt(xnFld, "r1", 0);
                 cc = Util.GetAttributeInt(xnFld, "c1", 0);
             }
-            else if (style == CESEnum_TabStyle.Horizontal)
+            else if (style == CESEnum_TabStyle.byRow)
             {
                 cc = Util.GetAttributeInt(xnFld, "c1", 0);
             }
@@ -577,7 +598,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return item.v;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal bool SplitBarcodeText(int rtfId, int r, int c, string barcodeText, ref bool bHasOps, ref bool bExpanded)
         {
             if (m_conn.loginInfo.feature < 2)
@@ -645,7 +668,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     dicTabFlds.Add(tabName, fBind.LocalName);
 
-                    if (tabBind.Style != CESEnum_TabStyle.Vertical)
+                    if (tabBind.Style != CESEnum_TabStyle.byCol)
                     {
                         localDba.DeleteTable(tabName, condParams);
 
@@ -656,7 +679,7 @@ namespace EsWeb.Utility.ESWebCore
                         cESParams newParamsExpCol = new cESParams();
                         newParamsExpCol.SetText(0, "kk", thisBook.kk);
                         newParamsExpCol.SetInt(1, "mark", 1);
-                        if (tabBind.Style == CESEnum_TabStyle.Horizontal)
+                        if (tabBind.Style == CESEnum_TabStyle.byRow)
                         {
                             newParams.SetInt(2, "rn", r - tabBind.Rng.r1 + 1);
                             localDba.InsertTable(tabName, newParams);
@@ -720,7 +743,9 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
+#if false // copy: the built one stands in 011_ESWeb10
         internal bool SetIdCardInfo(int rtfId, int r, int c, string IdCardInfo, ref bool bHasOps, ref bool bExpanded,ref int photoRtfId)
         {
             XlField fld = m_oTabs.GetFld(rtfId);
@@ -744,7 +769,7 @@ namespace EsWeb.Utility.ESWebCore
                 XlField fBind = m_oTabs.GetFld(fId);
                 XlTable tabBind = fBind.Parent;
 
-                if (IdCardArr[i] == "" && fBind.BaseType == CESEnum_BaseType.Double) //数字型
+                if (IdCardArr[i] == "" && fBind.BaseType == CESEnum_BaseType.esBaseTypeNum) //数字型
                 {
                     continue;
                 }
@@ -755,11 +780,11 @@ namespace EsWeb.Utility.ESWebCore
                 moBaseBook.xl_getV(ref val, fBind.BaseType, ref changed, true);
 
                 //将图片名存在原照片所在表格下的一个栏位中
-                if (i == 10 && fBind.BaseType == CESEnum_BaseType.Image)
+                if (i == 10 && fBind.BaseType == CESEnum_BaseType.esBaseTypePic)
                 {
                     int rr = fBind.Rng.r1;
                     int cc = fBind.Rng.c1;
-                    if (tabBind.Style == CESEnum_TabStyle.Horizontal)
+                    if (tabBind.Style == CESEnum_TabStyle.byRow)
                     {
                         rr = r;
                     }
@@ -783,7 +808,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     dicTabFlds.Add(tabName, fBind.LocalName);
 
-                    if (tabBind.Style != CESEnum_TabStyle.Vertical)
+                    if (tabBind.Style != CESEnum_TabStyle.byCol)
                     {
                         localDba.DeleteTable(tabName, condParams);
 
@@ -794,7 +819,7 @@ namespace EsWeb.Utility.ESWebCore
                         cESParams newParamsExpCol = new cESParams();
                         newParamsExpCol.SetText(0, "kk", thisBook.kk);
                         newParamsExpCol.SetInt(1, "mark", 1); 
-                        if (tabBind.Style == CESEnum_TabStyle.Horizontal)
+                        if (tabBind.Style == CESEnum_TabStyle.byRow)
                         {
                             newParams.SetInt(2, "rn", r - tabBind.Rng.r1 + 1);
                             localDba.InsertTable(tabName, newParams);
@@ -868,6 +893,7 @@ namespace EsWeb.Utility.ESWebCore
 
             return true;
         }
+#endif
 
         private bool IsInWorkDir(string path)
         {
