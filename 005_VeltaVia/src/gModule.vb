@@ -12,9 +12,9 @@ Module gModule
     Public g_oHome As ESHome
     Public g_oOperator As Object            '当前操作者对象
     Public g_sCmdLoginActionXml As String
-    Public g_oUserOpt As ES_CHAR.CESType_UserOption
+    Public g_oUserOpt As CESType_UserOption
 
-    Public g_newConnState As ES_CHAR.CESTypeConnState
+    Public g_newConnState As CESTypeConnState
     Public Const cstBuiltIn As Integer = 2 '内建功能（界面化操作）
     Public g_oAclRule As CESType_AclRule    '全局权限
 

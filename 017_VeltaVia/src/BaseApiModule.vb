@@ -86,7 +86,7 @@ Friend Interface _xlBook
     ''' The default style 0 matches no CESEnum_TabStyle member.
     ''' </summary>
     Function CheckCellInFld(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer, _
-         ByRef rtfId As Integer, ByRef rtfName As String, Optional ByRef bt As CESEnum_BaseType = CESEnum_BaseType.bseNone, _
+         ByRef rtfId As Integer, ByRef rtfName As String, Optional ByRef bt As CESEnum_BaseType = 0, _
          Optional ByRef style As CESEnum_TabStyle = 0) As Boolean
 
 

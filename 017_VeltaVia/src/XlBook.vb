@@ -203,8 +203,8 @@ Friend MustInherit Class XlBook
             ByVal r1 As Integer, ByVal c1 As Integer, _
             ByVal r2 As Integer, ByVal c2 As Integer, _
             ByRef rtfId As Integer, ByRef rtfName As String, _
-            Optional ByRef bt As CESEnum_BaseType = CESEnum_BaseType.Unknown, _
-            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.all) As Boolean Implements _xlBook.CheckCellInFld
+            Optional ByRef bt As CESEnum_BaseType = 0, _
+            Optional ByRef style As CESEnum_TabStyle = 0) As Boolean Implements _xlBook.CheckCellInFld
 
     End Function
 

@@ -4,7 +4,7 @@ Imports ESCore
 Imports System.Windows.Forms
 
 Public Class frmDat_SaveFilter
-    Inherits ESCore.BaseDialogForm
+    Inherits BaseDialogForm
 
     Private m_oDataFilter As New CESType_DataFilter
 

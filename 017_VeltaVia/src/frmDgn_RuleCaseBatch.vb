@@ -93,17 +93,17 @@ Public Class frmDgn_RuleCaseBatch
     Private Sub SetRuleOp(ByRef rule As cRuleBase)
         Dim strValue As String = ""
         If _optOp_0.Checked Then
-            PubFunc.AppItemToList(0, strValue, ",", 0)
+            ESDm.PubFunc.AppItemToList(0, strValue, ",", 0)
         End If
         If _optOp_1.Checked Then
-            PubFunc.AppItemToList(1, strValue, ",", 0)
+            ESDm.PubFunc.AppItemToList(1, strValue, ",", 0)
         End If
         If _optOp_3.Checked Then
-            PubFunc.AppItemToList(4, strValue, ",", 0)
+            ESDm.PubFunc.AppItemToList(4, strValue, ",", 0)
         End If
 
         If _optOp_2.Checked Then
-            PubFunc.AppItemToList(2, strValue, ",", 0)
+            ESDm.PubFunc.AppItemToList(2, strValue, ",", 0)
         End If
 
         rule.Op = strValue
