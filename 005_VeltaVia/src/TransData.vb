@@ -245,9 +245,9 @@ ErrHdl:
 	Friend Shared Function AdoType(ByVal baseType As CLDBCommon.ESDataTypes) As Type
 		Dim TP As Type
 
-		If baseType = 2 Then
+		If baseType = 4 Then
 			TP = Type.GetType("System.DateTime")
-		ElseIf baseType = 4 Then
+		ElseIf baseType = 2 Then
 			TP = Type.GetType("System.Decimal")
 		ElseIf baseType = 3 Then
 			TP = Type.GetType("System.Decimal")
