@@ -5,6 +5,19 @@
 Public Class BaseDialogForm
     Inherits Form
 
+    ''' <summary>The screen's DPI scale that the dialogs size themselves by (ResourceControl's).</summary>
+    Protected Shared ReadOnly Property m_fDpi As Single
+        Get
+            Return ResourceControl.m_fDpi
+        End Get
+    End Property
+
+    Protected Shared ReadOnly Property m_bUseDpi As Boolean
+        Get
+            Return ResourceControl.m_bUseDpi
+        End Get
+    End Property
+
     Public Function ShowAndReturn() As DialogResult
         Return ShowDialog()
     End Function

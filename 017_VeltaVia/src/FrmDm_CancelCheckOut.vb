@@ -58,7 +58,7 @@ Public Class frmDm_CancelCheckOut
                 Case 1
                     lblCancelCheckOut.Text = IIf(goUser.IsDocAdmin, ResourceControl.LoadResString("frmDmFolder", "lblCancelCheckOutAllFolder_Admin"), ResourceControl.LoadResString("frmDmFolder", "lblCancelCheckOutFolder_Admin"))
                     Me.m_oCnlObj = New DmFolder(g_newConnState, "")
-                    If Not CType(Me.m_oCnlObj, DmFolder).GetOne(Me.m_sIds, CESENUM_DMFOLDER_FILTER.None) Then
+                    If Not CType(Me.m_oCnlObj, DmFolder).GetOne(Me.m_sIds, CESENUM_DMFOLDER_FILTER.kFilterFolderId) Then
                         ErrorControl.EchoError(CType(Me.m_oCnlObj, DmFolder))
                         Exit Sub
                     End If

@@ -22,7 +22,7 @@ Public Class frmDm_CheckIn
             Dim aDocIds As String() = ids.Split(","c)
             Dim oDoc As DmDoc
             If Not ids.Contains("-") Then '''上层调用时，ids已包含子文档id,子文档的id为负数
-                m_oDocs.filters.Add(CESENUM_DMDOCS_FILTER.FLT_BYID, ids)
+                m_oDocs.filters.Add(CESENUM_DMDOCS_FILTER.kFilterDocIds, ids)
                 If Not m_oDocs.GetAll(True) Then
                     EchoError(m_oDocs)
                 End If
@@ -73,7 +73,7 @@ Public Class frmDm_CheckIn
             oDoc = m_oDocs.Item(i)
             ' Only documents checked out by this user, from this computer name and IP, are listed.
             ' Others are dropped without notice.
-            If oDoc.state = CESENUM_DM_DOCSTATE.DOCSTATE_CHECKOUT And oDoc.checkoutById = g_newConnState.loginInfo.userId And oDoc.CheckOutComputerName = g_newConnState.clientInfo.computerName And oDoc.CheckOutComputerIp = g_newConnState.clientInfo.ip Then
+            If oDoc.state = CESENUM_DMDOC_STATE.kDmDocStateCheckedout And oDoc.checkoutById = g_newConnState.loginInfo.userId And oDoc.CheckOutComputerName = g_newConnState.clientInfo.computerName And oDoc.CheckOutComputerIp = g_newConnState.clientInfo.ip Then
                 grdCheckInDocs.Rows.Add(True, oDoc.pathName + "/" + oDoc.filenameUser, oDoc.docId)
             End If
         Next
@@ -104,7 +104,7 @@ Public Class frmDm_CheckIn
                         EchoMsg(ResourceControl.LoadResString("jdoe", 10018))
                         NotExtDocIds = NotExtDocIds & oDoc.docId & ","
                     Else
-                        If Not oDoc.CheckIn(oDoc.localPath, chkKeepCheckedOut.Checked, txtCheckInMessage.Text, "", "", CesEnum_DocMatch.DOCMATCH_NONE) Then
+                        If Not oDoc.CheckIn(oDoc.localPath, chkKeepCheckedOut.Checked, txtCheckInMessage.Text, "", "", CesEnum_DocMatch.EveryDocHasOneRc) Then
                             ' Error 10061 stops the whole loop and leaves the dialog open.
                             ' Documents already checked in stay checked in, and NotExtDocIds keeps
                             ' the ids gathered so far.

@@ -27,7 +27,7 @@ Public Class frmDm_SelDmFolder
     Private Sub frmDm_SelDmFolder_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             Dim dmFolders As New DmFolders(g_newConnState, "")
-            dmFolders.filters.Add(CESENUM_DMFOLDERS_FILTER.esenum_dmfolders_filter_dmId, m_iDMId)
+            dmFolders.filters.Add(CESENUM_DMFOLDERS_FILTER.kFilterRepositoryId, m_iDMId)
             ' Only folders the login user may access are loaded; on failure the error is shown and
             ' the tree stays empty.
             If dmFolders.GetAllWithAuth(g_newConnState.loginInfo.userId) = False Then

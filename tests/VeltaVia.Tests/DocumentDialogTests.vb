@@ -1,0 +1,46 @@
+''' <summary>The document dialogs on a repository of ESDm (files on the ClESNfs stand-in under ESNFS_ROOT), as the signed-in user
+''' of gModule.g_newConnState.</summary>
+<Collection("ES database")>
+Public Class DocumentDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+        Environment.SetEnvironmentVariable("ESNFS_ROOT", IO.Path.Combine(IO.Path.GetTempPath(), "VeltaVia.Tests.nfs"))
+    End Sub
+
+    ''' <summary>Signs a new user in (gModule.g_newConnState) and gives a repository of theirs with one document checked out.</summary>
+    Private Function CheckedOutDocument(ByRef work As String) As DmDoc
+        Static n As Integer = 990000 + New Random().Next(9999) * 10
+        n += 1
+        Dim st As CESTypeConnState = db.As(New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n})
+        gModule.g_newConnState = st
+        IO.Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath("D:\dm"))
+        Dim repo As New DmRepository(st)
+        repo.Init(0, 0, db.Unique("Repo"), "127.0.0.1", 7777, "nfs", "", "D:\dm\" & db.Unique("repo"))
+        Assert.True(repo.Save(), repo.ErrDescription)
+        work = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("VeltaVia.Tests.work"))
+        IO.Directory.CreateDirectory(work)
+        IO.File.WriteAllText(IO.Path.Combine(work, "spec.txt"), "first")
+        Dim doc As New DmDoc(st)
+        doc.Init(0, 0, repo.repositoryId, repo.folderId, "Spec", "spec.txt")
+        Assert.True(doc.Add(IO.Path.Combine(work, "spec.txt").Replace("/", "\")), doc.ErrDescription)
+        Assert.True(doc.GetOne(doc.docId), doc.ErrDescription)
+        Assert.True(doc.CheckOut(IO.Path.Combine(work, "out").Replace("/", "\")), doc.ErrDescription)
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub CancellingACheckOutMakesTheDocumentReadOnlyAgain()
+        Dim work As String = Nothing
+        Dim doc As DmDoc = CheckedOutDocument(work)
+        Dim dlg As New frmDm_CancelCheckOut()
+        AddHandler dlg.Shown, Sub() CType(dlg.Controls.Find("btnOk", True).Single(), Button).PerformClick()
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(0, CStr(doc.docId)))
+
+        Dim after As New DmDoc(gModule.g_newConnState)
+        Assert.True(after.GetOne(doc.docId), after.ErrDescription)
+        Assert.Equal(CInt(CESENUM_DMDOC_STATE.kDmDocStateReadonly), after.state)
+        Assert.True(New IO.FileInfo(IO.Path.Combine(work, "out", "spec.txt")).IsReadOnly)
+    End Sub
+End Class
