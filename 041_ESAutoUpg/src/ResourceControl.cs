@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using ESAutoUpg.Properties;
 
 /// <summary>
 /// 资源/国际化相关的操作
@@ -208,7 +207,7 @@ public class ResourceControl
             name = "R" + name;
         }
 
-        string buffer = ResourceExternal.LoadResString(name, "");
+        string buffer = ResourceExternal.LoadResString(name, defaultText);
 
         return buffer;
     }
@@ -245,9 +244,10 @@ public class ResourceControl
         string desc = errMsg;
         for (int i = 0; i < args.Length; i++)
         {
-            if (desc.IndexOf("@") <= -1)
+            int at = desc.IndexOf("@");
+            if (at <= -1)
                 break;
-            desc = desc.Replace("@", "[" + args[i] + "]");
+            desc = desc.Substring(0, at) + "[" + args[i] + "]" + desc.Substring(at + 1);
 
         }
         return desc;
