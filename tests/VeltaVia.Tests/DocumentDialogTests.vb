@@ -9,12 +9,17 @@ Public Class DocumentDialogTests
         Environment.SetEnvironmentVariable("ESNFS_ROOT", IO.Path.Combine(IO.Path.GetTempPath(), "VeltaVia.Tests.nfs"))
     End Sub
 
-    ''' <summary>Signs a new user in (gModule.g_newConnState) and gives a repository of theirs with one document checked out.</summary>
-    Private Function CheckedOutDocument(ByRef work As String) As DmDoc
+    ''' <summary>Signs a new user in: gModule.g_newConnState, as the client's login sets it.</summary>
+    Friend Shared Function SignIn(db As EsDatabase) As CESTypeConnState
         Static n As Integer = 990000 + New Random().Next(9999) * 10
         n += 1
-        Dim st As CESTypeConnState = db.As(New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n})
-        gModule.g_newConnState = st
+        gModule.g_newConnState = db.As(New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n})
+        Return gModule.g_newConnState
+    End Function
+
+    ''' <summary>Signs a new user in and gives a repository of theirs with one document checked out.</summary>
+    Private Function CheckedOutDocument(ByRef work As String) As DmDoc
+        Dim st As CESTypeConnState = SignIn(db)
         IO.Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath("D:\dm"))
         Dim repo As New DmRepository(st)
         repo.Init(0, 0, db.Unique("Repo"), "127.0.0.1", 7777, "nfs", "", "D:\dm\" & db.Unique("repo"))
