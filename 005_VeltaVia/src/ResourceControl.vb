@@ -47,12 +47,22 @@ Public Class ResourceControl
     ''' <summary>
     ''' An id that is not in the resources gives the default text (empty for a Tag that is no id).
     ''' </summary>
-    Public Shared Function LoadResString(name As String, Optional defaultText As String = "") As String
-        If String.IsNullOrEmpty(name) Then Return defaultText
-        Return ResourceExternal.LoadResString(name, If(defaultText = "", " ", defaultText)).Trim()
+    Public Shared Function LoadResString(name As Object, Optional defaultText As String = "") As String
+        If String.IsNullOrEmpty(CStr(name)) Then Return defaultText
+        Return ResourceExternal.LoadResString(CStr(name), If(defaultText = "", " ", defaultText)).Trim()
+    End Function
+
+    ''' <summary>A text of one of the resource files (ResIdDmCommon.resDMC …) by its number.</summary>
+    Public Shared Function LoadResString(file As Object, id As Integer) As String
+        Return LoadResString(CStr(id))
     End Function
 
     Public Shared Function GetErrMsg(errMsg As String, ParamArray args() As Object) As String
         Return ErrorControl.GetErrMsg(errMsg, args)
     End Function
 End Class
+
+''' <summary>The resource files of the document texts.</summary>
+Public Enum ResIdDmCommon
+    resDMC
+End Enum

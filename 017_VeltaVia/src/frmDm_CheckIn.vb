@@ -22,7 +22,7 @@ Public Class frmDm_CheckIn
             Dim aDocIds As String() = ids.Split(","c)
             Dim oDoc As DmDoc
             If Not ids.Contains("-") Then '''上层调用时，ids已包含子文档id,子文档的id为负数
-                m_oDocs.filters.Add(CESENUM_DMDOCS_FILTER.kFilterDocIds, ids)
+                m_oDocs.filters.Add(CESENUM_DMDOCS_FILTER.kFilterDocIdGetDependDocs, ids)
                 If Not m_oDocs.GetAll(True) Then
                     EchoError(m_oDocs)
                 End If

@@ -262,8 +262,12 @@ Imports System.Xml
             ' Always False while multi-select is off. Rows out of range also read as False.
             If Not m_bChkMultiSelect Then Return False
             If rowIndex < 0 OrElse rowIndex >= RowCount Then Return False
-            ' EditedFormattedValue includes a click that has not been committed yet.
-            Return CBool(Rows(rowIndex).Cells(0).EditedFormattedValue)
+            ' EditedFormattedValue holds a click that has not been committed yet; Mono's check cell gives False there
+            ' until it is clicked, whatever its value, so the value is read unless the cell was changed.
+            Dim cell As DataGridViewCell = Rows(rowIndex).Cells(0)
+            Dim editing As IDataGridViewEditingCell = TryCast(cell, IDataGridViewEditingCell)
+            If cell.IsInEditMode AndAlso editing IsNot Nothing AndAlso editing.EditingCellValueChanged Then Return CBool(cell.EditedFormattedValue)
+            Return CBool(cell.Value)
         End Get
         Set(value As Boolean)
             If Not m_bChkMultiSelect Then Return

@@ -48,4 +48,28 @@ Public Class DocumentDialogTests
         Assert.Equal(CInt(CESENUM_DMDOC_STATE.kDmDocStateReadonly), after.state)
         Assert.True(New IO.FileInfo(IO.Path.Combine(work, "out", "spec.txt")).IsReadOnly)
     End Sub
+
+    <Fact>
+    Public Sub CheckingInListsTheUsersCheckOutAndStoresTheNextRevision()
+        Dim work As String = Nothing
+        Dim doc As DmDoc = CheckedOutDocument(work)
+        IO.File.WriteAllText(doc.localPath.Replace("\", "/"), "second")
+        Dim listed As Integer
+        Dim dlg As New frmDm_CheckIn()
+        AddHandler dlg.Shown, Sub()
+                                  listed = CType(dlg.Controls.Find("grdCheckInDocs", True).Single(), DataGridView).Rows.Count
+                                  dlg.Controls.Find("txtCheckInMessage", True).Single().Text = "second draft"
+                                  CType(dlg.Controls.Find("btnOk", True).Single(), Button).PerformClick()
+                              End Sub
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(0, CStr(doc.docId), doc.repositoryId))
+        Assert.Equal(1, listed)
+
+        Dim after As New DmDoc(gModule.g_newConnState)
+        Assert.True(after.GetOne(doc.docId), after.ErrDescription)
+        Assert.Equal(doc.revision + 1, after.revision)
+        Assert.Equal(CInt(CESENUM_DMDOC_STATE.kDmDocStateReadonly), after.state)
+        Dim copy As String = IO.Path.Combine(work, "copy")
+        Assert.True(after.DownLoad(copy.Replace("/", "\"), False, True), after.ErrDescription)
+        Assert.Equal("second", IO.File.ReadAllText(IO.Path.Combine(copy, "spec.txt")))
+    End Sub
 End Class
