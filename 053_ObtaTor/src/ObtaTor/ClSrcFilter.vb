@@ -170,7 +170,7 @@ Public Class DataFilterFunc
         End If
 
     End Function
-    Friend Shared Function ExportQueryXml(ByVal mqry As EsQuery, Optional ByVal bOnlyFilter As Boolean = True) As String
+    Friend Shared Function ExportQueryXml(ByVal mqry As cESQry, Optional ByVal bOnlyFilter As Boolean = True) As String
         Dim myXmlDocument As XmlDocument = New XmlDocument
         ExportQueryXml = ""
         Dim xEle_tab As XmlElement
@@ -189,7 +189,7 @@ Public Class DataFilterFunc
         Dim bShow As Boolean
 
         For i = 0 To mqry.FldCount - 1
-            Dim myFld As EsQueryField = mqry.Fld(i)
+            Dim myFld As cESQryFld = mqry.Fld(i)
             bShow = True
             If bOnlyFilter = False Then
                 bShow = Not myFld.Hidden
@@ -230,7 +230,7 @@ Public Class DataFilterFunc
             ' Hidden subtable fields are always dropped here, whatever bOnlyFilter says. Only the
             ' main query fields follow that flag.
             For j = 0 To mySubQry.Flds.Count - 1
-                Dim myFld As EsQueryField = mySubQry.Fld(j)
+                Dim myFld As cESQryFld = mySubQry.Fld(j)
                 If myFld.IsFilter Then
                     If Not myFld.Hidden Then
                         xEle_fld = myXmlDocument.CreateElement("fld")
@@ -309,9 +309,9 @@ Public Class DataFilterFunc
     Friend Shared Function ExportXml(ByVal tableObj As Object) As String
         ExportXml = ""
 
-        If TypeOf tableObj Is EsQuery Then
+        If TypeOf tableObj Is cESQry Then
             ''多表关系查询
-            ExportXml = ExportQueryXml(DirectCast(tableObj, EsQuery), True)
+            ExportXml = ExportQueryXml(DirectCast(tableObj, cESQry), True)
 
         ElseIf TypeOf tableObj Is ESStdList Then
             ExportXml = ExportStdListXml(DirectCast(tableObj, ESStdList))
@@ -327,23 +327,23 @@ Public Class DataFilterFunc
     ''' </summary>
     Friend Shared Function LocalizeCompOp(ByVal pOp As CESEnum_CompOp) As String
         Select Case pOp
-            Case CESEnum_CompOp.Eq
+            Case CESEnum_CompOp.opEqual
                 LocalizeCompOp = "="
-            Case CESEnum_CompOp.NotEq
+            Case CESEnum_CompOp.opNotEqual
                 LocalizeCompOp = "<>"
-            Case CESEnum_CompOp.Bg
+            Case CESEnum_CompOp.opGT
                 LocalizeCompOp = ">"
-            Case CESEnum_CompOp.BgEq
+            Case CESEnum_CompOp.opGE
                 LocalizeCompOp = ">="
-            Case CESEnum_CompOp.Ls
+            Case CESEnum_CompOp.opLT
                 LocalizeCompOp = "<"
-            Case CESEnum_CompOp.LsEq
+            Case CESEnum_CompOp.opLE
                 LocalizeCompOp = "<="
-            Case CESEnum_CompOp.GrpReCheck
+            Case CESEnum_CompOp.opRepeat
                 LocalizeCompOp = tdy("R27549", "重复值")
-            Case CESEnum_CompOp.GrpCount
+            Case CESEnum_CompOp.opCount
                 LocalizeCompOp = tdy("R27559", "计数")
-            Case CESEnum_CompOp.In
+            Case CESEnum_CompOp.opIn
                 LocalizeCompOp = tdy("R27561", "属于")
             Case Else
                 ' Operators without their own case map to consecutive caption ids from 27519:

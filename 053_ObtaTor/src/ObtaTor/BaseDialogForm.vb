@@ -1,0 +1,26 @@
+Namespace ObtaTor
+    ''' <summary>
+    ''' The dialogs of this library name their base in this namespace: the client's dialog base
+    ''' (VeltaVia's BaseDialogForm, which loads the texts and shows the form modally).
+    ''' </summary>
+    Public Class BaseDialogForm
+        Inherits VeltaVia.BaseDialogForm
+
+        ''' <summary>Whether the user can size the dialog (a fixed dialog border when not).</summary>
+        Public Property Resizable As Boolean
+            Get
+                Return FormBorderStyle = FormBorderStyle.Sizable
+            End Get
+            Set(value As Boolean)
+                FormBorderStyle = If(value, FormBorderStyle.Sizable, FormBorderStyle.FixedDialog)
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' Base of this library's user controls (VeltaVia's Uo_BaseControl).
+    ''' </summary>
+    Public Class Uo_BaseControl
+        Inherits VeltaVia.Uo_BaseControl
+    End Class
+End Namespace
