@@ -564,6 +564,7 @@ Public Class frmAdm_CaseFldCellFormat
             xmlElCellStyles.AppendChild(xmlElCellStyle)
         End If
 
+        If xmlElFont Is Nothing Then xmlElFont = xmlElCellStyle.SelectSingleNode("font")
         If xmlElFont Is Nothing Then
             xmlElFont = xmlDocCellStyle.CreateElement("font")
             xmlElCellStyle.AppendChild(xmlElFont)
