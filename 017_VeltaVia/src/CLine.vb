@@ -1003,6 +1003,31 @@ L1:
         End Get
     End Property
 
+    ''' <summary>The end style of the line as the diagram XML keeps it (lineCap).</summary>
+    Public Property LineCap As Integer
+
+    ''' <summary>
+    ''' The line's element in the diagram XML that Uo_BaseGraphic.XmlToGraphic reads back: the handles as
+    ''' "x,y,x,y,x,y", numbers in the invariant culture, the colour as its ARGB integer.
+    ''' </summary>
+    Public Function ToXml() As String
+        Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        Dim e As Xml.XmlElement = New Xml.XmlDocument().CreateElement("line")
+        e.SetAttribute("key", m_sKey)
+        e.SetAttribute("startKey", m_sStartKey)
+        e.SetAttribute("endKey", m_sEndKey)
+        e.SetAttribute("startPId", CStr(m_iStartPId))
+        e.SetAttribute("endPId", CStr(m_iEndPId))
+        e.SetAttribute("style", CStr(m_iStyle))
+        e.SetAttribute("lColor", CStr(m_oColor.ToArgb))
+        e.SetAttribute("lWidth", CStr(m_iWidth))
+        e.SetAttribute("desc", m_sDesc)
+        e.SetAttribute("selected", CStr(m_bSelected))
+        e.SetAttribute("lineCap", CStr(LineCap))
+        e.SetAttribute("movePoint", String.Join(",", m_arrMoveP.Select(Function(p) p.X.ToString(inv) & "," & p.Y.ToString(inv))))
+        Return e.OuterXml
+    End Function
+
     Public Property EndPId() As Integer
         Get
             EndPId = m_iEndPId

@@ -103,6 +103,13 @@ Public Class Uo_BaseGraphic
         End Get
     End Property
 
+    ''' <summary>The node under a key or index, as the connectors (CLine) read them.</summary>
+    Default Public ReadOnly Property Item(ByVal keyOrIndex As Object) As CShape
+        Get
+            Return _shapes.Item(keyOrIndex)
+        End Get
+    End Property
+
     '所有的任务
     Public ReadOnly Property Shapes() As Collection
         Get
@@ -630,7 +637,7 @@ Public Class Uo_BaseGraphic
         End Try
     End Function
     Public Function AddShape(ByVal x As Single, ByVal y As Single, ByVal iShape As Integer, ByVal txt As String _
-                             , ByVal imgPath As String, Optional ByVal sKey As String = "", Optional ByVal textAlign As CESEnum_TextAlign = CESEnum_TextAlign.CENTER, Optional ByVal nodeStyle As String = "") As String
+                             , ByVal imgPath As String, Optional ByVal sKey As String = "", Optional ByVal textAlign As CESEnum_TextAlign = CESEnum_TextAlign.alignMiddle, Optional ByVal nodeStyle As String = "") As String
         Dim g As System.Drawing.Graphics
         Dim s As CShape
         Dim l As Integer
@@ -961,7 +968,7 @@ Public Class Uo_BaseGraphic
 
                         .ImgPath = elShape.GetAttribute("imgPath")
                         If elShape.GetAttributeNode("textAlign") Is Nothing OrElse elShape.GetAttribute("textAlign") = "" Then
-                            .TextAlign = CESEnum_TextAlign.CENTER
+                            .TextAlign = CESEnum_TextAlign.alignMiddle
                         Else
                             .TextAlign = CInt(elShape.GetAttribute("textAlign"))
                         End If

@@ -1,0 +1,56 @@
+Imports System.Drawing
+Imports Xunit
+
+' The workflow diagram as the workflow designer draws it: tasks (CShape) joined by connectors (CLine) on Uo_BaseGraphic,
+' kept as the diagram XML.
+Public Class DiagramTests
+
+    <Fact>
+    Public Sub DiagramIsSavedAsXmlAndLoadedBack()
+        Dim g As New ObtaTor.Uo_BaseGraphic()
+        Dim a As String = g.AddShape(40, 40, 7, "Start", "")
+        Dim b As String = g.AddShape(300, 200, 7, "Approve", "")
+        Dim ln As String = g.AddLine(a, b, 1, Color.Green)
+        Dim xml As String = g.GraphicToXml()
+
+        Dim loaded As New ObtaTor.Uo_BaseGraphic()
+        loaded.XmlToGraphic(xml)
+        Assert.Equal(2, loaded.Shapes.Count)
+        Assert.Equal("Approve", loaded(b).Text)
+        Assert.Equal(g(b).X, loaded(b).X)
+        Assert.Equal(g(b).Y, loaded(b).Y)
+        Assert.Equal(a, loaded.Lines(ln).StartKey)
+        Assert.Equal(b, loaded.Lines(ln).EndKey)
+        Assert.Equal(ln, loaded(a).Lines)
+        ' Saving the loaded diagram gives the same XML again.
+        Assert.Equal(xml, loaded.GraphicToXml())
+    End Sub
+
+    <Fact>
+    Public Sub RemovingATaskRemovesItsConnectors()
+        Dim g As New ObtaTor.Uo_BaseGraphic()
+        Dim a As String = g.AddShape(40, 40, 7, "Start", "")
+        Dim b As String = g.AddShape(300, 40, 7, "Approve", "")
+        Dim c As String = g.AddShape(300, 300, 7, "End", "")
+        g.AddLine(a, b, 1, Color.Green)
+        Dim bc As String = g.AddLine(b, c, 1, Color.Green)
+        g.RemoveShape(a)
+        Assert.Equal(2, g.Shapes.Count)
+        Assert.Equal(1, g.Lines.Count)
+        Assert.Equal(bc, g(b).Lines)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectorFollowsTheTaskItEndsOn()
+        Dim g As New ObtaTor.Uo_BaseGraphic()
+        Dim a As String = g.AddShape(40, 40, 7, "Start", "")
+        Dim b As String = g.AddShape(300, 40, 7, "Approve", "")
+        Dim ln As String = g.AddLine(a, b, 1, Color.Green)
+        Dim before As String = g.Lines(ln).ToXml()
+        Dim y As Single = g(b).Y
+        ' The end task is dragged 100 px down.
+        g(b).SetCenterPoint(0, 100, CShape.CESEnum_MoveDir.Center)
+        Assert.Equal(y + 100, g(b).Y)
+        Assert.NotEqual(before, g.Lines(ln).ToXml())
+    End Sub
+End Class
