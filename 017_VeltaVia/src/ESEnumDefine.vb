@@ -153,7 +153,11 @@ Public Enum DMTvType
     FindDocs
 End Enum
 
-Public Module Enum_ESCBase
+''' <summary>
+''' A module with no access modifier is Friend, so CESEnum_SaveChoice can be used only inside this
+''' assembly.
+''' </summary>
+Module Enum_ESCBase
     Public Enum CESEnum_SaveChoice
         eChoiceSave = 1
 
