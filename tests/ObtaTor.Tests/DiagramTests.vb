@@ -1,4 +1,6 @@
 Imports System.Drawing
+Imports System.Reflection
+Imports System.Windows.Forms
 Imports Xunit
 
 ' The workflow diagram as the workflow designer draws it: tasks (CShape) joined by connectors (CLine) on Uo_BaseGraphic,
@@ -40,17 +42,26 @@ Public Class DiagramTests
         Assert.Equal(bc, g(b).Lines)
     End Sub
 
+    Private Shared Sub Mouse(pb As PictureBox, handler As String, button As MouseButtons, x As Integer, y As Integer)
+        GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pb, {New MouseEventArgs(button, 1, x, y, 0)})
+    End Sub
+
     <Fact>
-    Public Sub ConnectorFollowsTheTaskItEndsOn()
+    Public Sub DraggingATaskMovesItAndItsConnector()
         Dim g As New ObtaTor.Uo_BaseGraphic()
         Dim a As String = g.AddShape(40, 40, 7, "Start", "")
-        Dim b As String = g.AddShape(300, 40, 7, "Approve", "")
+        Dim b As String = g.AddShape(40, 300, 7, "Approve", "")
         Dim ln As String = g.AddLine(a, b, 1, Color.Green)
+        Dim x As Single = g(a).X, y As Single = g(a).Y
         Dim before As String = g.Lines(ln).ToXml()
-        Dim y As Single = g(b).Y
-        ' The end task is dragged 100 px down.
-        g(b).SetCenterPoint(0, 100, CShape.CESEnum_MoveDir.Center)
-        Assert.Equal(y + 100, g(b).Y)
+        Dim pb As PictureBox = g.Graphic()
+        Mouse(pb, "OnMouseDown", MouseButtons.Left, 70, 70)
+        Mouse(pb, "OnMouseMove", MouseButtons.Left, 120, 80)
+        Mouse(pb, "OnMouseMove", MouseButtons.Left, 170, 90)
+        Mouse(pb, "OnMouseUp", MouseButtons.Left, 170, 90)
+        Assert.Equal(x + 100, g(a).X)
+        Assert.Equal(y + 20, g(a).Y)
+        Assert.False(g(a).Checked)
         Assert.NotEqual(before, g.Lines(ln).ToXml())
     End Sub
 End Class

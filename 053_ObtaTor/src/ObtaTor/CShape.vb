@@ -145,11 +145,11 @@ Public Class CShape
     End Sub
 
     ''' <summary>
-    ''' The pointer moved to (x, y) (diagram coordinates): with the left button down on this (clicked) node the drag moves
-    ''' it; otherwise the cursor shows what a drag from there would do.
+    ''' The pointer moved to (x, y) (diagram coordinates): while this node is the clicked one (Checked from the button's
+    ''' press to its release) the drag moves it; otherwise the cursor shows what a drag from there would do.
     ''' </summary>
     Public Sub SetMouse(x As Single, y As Single, pb As PictureBox, offsetX As Double, offsetY As Double, scale As Double)
-        If Checked AndAlso Control.MouseButtons = MouseButtons.Left Then
+        If Checked Then
             SetCenterPoint(x - m_hitX, y - m_hitY, State)
             m_hitX = x
             m_hitY = y
