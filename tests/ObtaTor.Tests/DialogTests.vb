@@ -54,6 +54,35 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub InsertRowsRefusesANumberBelowOneAndStaysOpen()
+        Dim f As New ObtaTor.frmRun_InsertRow()
+        Dim messages As Integer = 0
+        Dim stayedOpen As Boolean
+        WhenShown(f, Sub()
+                         ' The message box the dialog shows is closed as the user would close it.
+                         Dim closer As New Timer() With {.Interval = 100}
+                         AddHandler closer.Tick, Sub()
+                                                     For Each m As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f).ToArray()
+                                                         messages += 1
+                                                         m.Close()
+                                                     Next
+                                                 End Sub
+                         closer.Start()
+                         Find(Of TextBox)(f, "txtNum").Text = "0"
+                         Find(Of Button)(f, "cmdOk").PerformClick()
+                         closer.Dispose()
+                         stayedOpen = f.Visible
+                         Find(Of TextBox)(f, "txtNum").Text = "2"
+                         Find(Of Button)(f, "cmdOk").PerformClick()
+                     End Sub)
+        Dim num As Integer = 0, atDown As Boolean = False
+        Assert.Equal(DialogResult.OK, f.ShowAndReturn("insert rows", False, num, atDown))
+        Assert.True(stayedOpen)
+        Assert.Equal(1, messages)
+        Assert.Equal(2, num)
+    End Sub
+
+    <Fact>
     Public Sub CellFormatWritesTheBorderAndFontOfTheTargetCell()
         Dim f As New ExcelUi.frmAdm_CaseFldCellFormat()
         WhenShown(f, Sub()
