@@ -194,7 +194,12 @@ Friend Class AppInstance
         m_iAppHwnd = m_oApp.hwnd
         m_bExcelVisible = True
 
-        GetWindowThreadProcessId(m_iAppHwnd, m_iProcessId)
+        Try
+            GetWindowThreadProcessId(m_iAppHwnd, m_iProcessId)
+        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            ' No user32 here (Mono): the host that CreateObject made runs in this process.
+            m_iProcessId = System.Diagnostics.Process.GetCurrentProcess().Id
+        End Try
 
         ' GetClientHost does nothing once m_iHost is set. The checks below then override it from
         ' the executable that is actually running.
@@ -324,7 +329,11 @@ Friend Class AppInstance
             m_oApp = Nothing
             m_oX = Nothing
         End If
-        SetForegroundWindow(New IntPtr(m_iAppHwnd))
+        Try
+            SetForegroundWindow(New IntPtr(m_iAppHwnd))
+        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            ' No user32 here (Mono): the host's window was shown by ShowApp.
+        End Try
         Return True
     End Function
     Friend Shared Sub DealWi(rcId As String, wiId As String)
