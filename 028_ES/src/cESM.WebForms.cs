@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.Xml;
 
 /// <summary>
 /// The forms in which the VB web site (ESWeb10) calls the case manager: the same operations
@@ -68,5 +70,85 @@ public partial class cESM : BaseDBOperator
     public bool MarkOpen(string rcId, string wiId, ref bool ifReadOnly, bool readOnly, bool fromList)
     {
         return MarkOpen(rcId, wiId, readOnly, ref ifReadOnly);
+    }
+
+    /// <summary>
+    /// The to-do list's batch submit: each checked-out work item (wiIds, with its case at the same
+    /// place in rcIds) takes the values in datas (Data elements with Id and v), as the return batch
+    /// does, and is submitted as the automatic commit submits one item; all in one transaction.
+    /// </summary>
+    public bool DealWis(string rtId, string wiIds, string datas, string rcIds)
+    {
+        ada();
+        adb();
+        EnsureRuleAgent();
+        ClearErr();
+        bool inTrans = false;
+        try
+        {
+            BeginTrans(ref inTrans);
+            string[] arrId = wiIds.Split(',');
+            string[] arrRcId = rcIds.Split(',');
+            cTmpRepo tRepo = new cTmpRepo();
+            tRepo.Connect(m_oConnState, "", "");
+            tRepo.PrepareLocalTemplate(yn, rtId);
+            cWorkItemRepo iRepo = new cWorkItemRepo();
+            iRepo.Connect(m_oDba);
+            // The step of the first work item is used for the whole batch.
+            cWorkItem oWi = iRepo.getWorkItem(arrId[0]);
+            if (oWi == null)
+            {
+                ThrowError(iRepo.ErrInfo);
+            }
+            int uId = yj.UserId;
+            InitLockAndHiddenInf(rtId, uId, oWi.TId, false);
+            yn.dgs();
+            yq = GetRtTables(rtId);
+            // The fields the client gave a value for are not searched again.
+            List<cy> flds = abm(rtId, ym.afj, true);
+            if (!string.IsNullOrEmpty(datas))
+            {
+                XmlDocument xmlDoc = new XmlDocument();
+                xmlDoc.LoadXml(datas);
+                foreach (XmlElement row in xmlDoc.DocumentElement.ChildNodes)
+                {
+                    int ccls = Pubfunc.getNodeAttr(row, "Id", 0);
+                    flds.RemoveAll(f => f.cls == ccls);
+                }
+            }
+            cRuleQrys rules = GetRuleQuerys(rtId, oWi.TId);
+            cSaveResult result = new cSaveResult();
+            for (int i = 0; i < arrId.Length; i++)
+            {
+                aeh(arrId[i], rtId, arrRcId[i], arrId[i], uId, datas, flds, false);
+                RunQryRule(rules, rtId, arrRcId[i], oWi.TName, uId, arrId[i], yo);
+                if (!adx(arrId[i], rtId, arrRcId[i], ref result, false, arrId[i], oWi.TId, oWi.TName, false, uId))
+                {
+                    RollbackTrans(ref inTrans);
+                    return false;
+                }
+            }
+            return CommitTrans(ref inTrans);
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in cESM.DealWis: " + e.Message, CESEnum_ErrType.Customed, "");
+            RollbackTrans(ref inTrans);
+            return false;
+        }
+        finally
+        {
+            EndTrans(inTrans);
+            try
+            {
+                // The T{id} tables are dropped on every outcome; yq may still be null.
+                foreach (ESRtTable rt in yq)
+                {
+                    localDba.DeleteTable("T" + rt.Id.ToString());
+                }
+            }
+            catch
+            { }
+        }
     }
 }

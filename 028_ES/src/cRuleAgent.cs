@@ -3499,4 +3499,111 @@ public class cRuleAgent:BaseDBOperator
     class RuleList : BOList<cRuleBase>
     {
     }
+
+    /// <summary>
+    /// The web form's table growth: moves the template (tpXml, its ts/t tables and frames, the
+    /// sheet's row or column count and sizes, the cell styles under WebContent/cs), the lock area
+    /// and the print properties for insertRowNum rows ("r") or columns ("c") inserted into table
+    /// tId after insertBase - 1 (0: before the table's end). insertBase returns that line.
+    /// belowLastRow: the rows go below the table's last row, which the lock area then follows.
+    /// </summary>
+    public bool ExpandTableForWeb(ref string tpXml, int tId, ref string lockAreaXml, ref string printProp, int insertRowNum,
+        string insertAt, ref int insertBase, bool belowLastRow = false, string sD = "")
+    {
+        XmlDocument doc = new XmlDocument();
+        doc.LoadXml(tpXml);
+        XmlElement tpRoot = doc.DocumentElement;
+        XmlElement tNode = (XmlElement)tpRoot.SelectSingleNode("ts/t[@i=" + tId + "]");
+        // A list joined with its detail table (s=3) grows within its first field's range.
+        XmlElement rng = tNode.GetAttribute("s") == "3" ? (XmlElement)tNode.SelectSingleNode("f[@hm=0]") : tNode;
+        int r1 = int.Parse(rng.GetAttribute(insertAt + "1"));
+        int r2 = int.Parse(rng.GetAttribute(insertAt + "2"));
+        int rcBase = insertBase > 0 ? insertBase - 1 : int.Parse(tNode.GetAttribute(insertAt + (insertRowNum < 0 ? "1" : "2"))) + (insertRowNum < 0 ? 1 : -1);
+        if (r1 > rcBase) rcBase = r1 + 1;
+        string sh = tNode.GetAttribute("sh");
+        string a1 = insertAt + "1", a2 = insertAt + "2";
+        // The frame on the far side (hm 2 for rows, 1 for columns) keeps its place.
+        string fixedHm = insertAt == "r" ? "2" : "1";
+        Shift(tNode, a2, insertRowNum);
+        foreach (XmlElement f in tNode.ChildNodes)
+        {
+            if (f.GetAttribute("hm") != fixedHm) Shift(f, a2, insertRowNum);
+        }
+        foreach (string path in new[] { "ts/t[@i!='" + tId + "' and @sh='" + sh + "'", "ts/t/f[../@i!='" + tId + "' and @sh='" + sh + "'" })
+        {
+            foreach (XmlElement e in tpRoot.SelectNodes(path + " and @" + a1 + ">" + rcBase + "]"))
+            {
+                Shift(e, a1, insertRowNum);
+                Shift(e, a2, insertRowNum);
+            }
+            foreach (XmlElement e in tpRoot.SelectNodes(path + " and @" + a1 + "<=" + rcBase + " and @" + a2 + ">" + rcBase + "]"))
+                Shift(e, a2, insertRowNum);
+        }
+        if (!string.IsNullOrEmpty(lockAreaXml) && lockAreaXml != "*")
+        {
+            XmlDocument lockDoc = new XmlDocument();
+            lockDoc.LoadXml(lockAreaXml);
+            int jg = belowLastRow && insertBase == r2 ? r2 : rcBase;
+            string cells = "sh/cell[../@i=" + sh + " and @";
+            foreach (XmlElement e in lockDoc.DocumentElement.SelectNodes(cells + a1 + ">" + jg + "]")) Shift(e, a1, insertRowNum);
+            foreach (XmlElement e in lockDoc.DocumentElement.SelectNodes(cells + a2 + ">=" + jg + "]")) Shift(e, a2, insertRowNum);
+            foreach (XmlElement e in lockDoc.DocumentElement.SelectNodes(cells + a1 + "=" + jg + " and not(@" + a2 + ")]"))
+                e.SetAttribute(a2, (int.Parse(e.GetAttribute(a1)) + insertRowNum).ToString());
+            lockAreaXml = lockDoc.DocumentElement.OuterXml;
+        }
+        XmlElement shNode = (XmlElement)tpRoot.SelectSingleNode("WebContent/bk/sh[@i='" + sh + "']");
+        Shift(shNode, insertAt + "n", insertRowNum);
+        string sizes = insertAt == "r" ? "att/rows/rowheight/row[@" : "att/cols/colwidth/col[@";
+        foreach (XmlElement e in shNode.SelectNodes(sizes + a1 + ">" + rcBase + "]")) Shift(e, a1, insertRowNum);
+        foreach (XmlElement e in shNode.SelectNodes(sizes + a2 + ">" + rcBase + "]")) Shift(e, a2, insertRowNum);
+        XmlElement csNode = (XmlElement)tpRoot.SelectSingleNode("WebContent/cs/cssh[@i=" + sh + "]");
+        if (csNode != null) ShiftForInsert(csNode, "cs", insertAt, rcBase, insertRowNum, true);
+        if (!string.IsNullOrEmpty(printProp))
+        {
+            XmlDocument printDoc = new XmlDocument();
+            printDoc.LoadXml(printProp);
+            XmlElement propNode = (XmlElement)printDoc.DocumentElement.SelectSingleNode("RT/Sheet[@sh=" + sh + "]");
+            if (propNode != null) ShiftForInsert(propNode, "row", insertAt, rcBase, insertRowNum, false);
+            printProp = printDoc.DocumentElement.OuterXml;
+        }
+        tpXml = tpRoot.OuterXml;
+        insertBase = rcBase;
+        return true;
+    }
+
+    static void Shift(XmlElement e, string attr, int n)
+    {
+        e.SetAttribute(attr, (int.Parse(e.GetAttribute(attr)) + n).ToString());
+    }
+
+    /// <summary>
+    /// Entries (cell styles, print rows) at or after the base line move by n; the cell styles of a
+    /// repeated row (_Type 'r') on the base line are copied to each new line; repeated groups
+    /// from the base line on move once more.
+    /// </summary>
+    static void ShiftForInsert(XmlElement node, string tag, string insertAt, int rcBase, int n, bool copyRepeated)
+    {
+        string at = "@" + insertAt, a2 = insertAt + "2";
+        foreach (XmlElement e in node.SelectNodes("//" + tag + "[" + at + " >= " + rcBase + "]"))
+        {
+            Shift(e, insertAt, n);
+            if (e.HasAttribute(a2)) Shift(e, a2, n);
+        }
+        if (copyRepeated)
+        {
+            foreach (XmlElement e in node.SelectNodes("//" + tag + "[" + at + " = " + rcBase + "][" + at + "_Type = 'r']"))
+            {
+                for (int i = 1; i <= n; i++)
+                {
+                    XmlElement copy = (XmlElement)e.CloneNode(true);
+                    node.AppendChild(copy);
+                    Shift(copy, insertAt, i);
+                    if (copy.HasAttribute(a2)) Shift(copy, a2, i);
+                }
+            }
+        }
+        string type = "//" + tag + "[" + at + "_Type = ";
+        foreach (XmlElement e in node.SelectNodes(type + "'r' and " + at + " >= " + rcBase + "] | " + type + "'r2' and @" + (copyRepeated ? insertAt : a2) + " = " + rcBase + "]"))
+            Shift(e, insertAt, n);
+    }
 }
