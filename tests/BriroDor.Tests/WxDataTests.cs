@@ -32,13 +32,16 @@ namespace ES_Tests
             db.NewTemplate(st, ref table);
             EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Apple')");
             EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Banana')");
-            using (DbConnection conn = SqlServerDialectFactory.Instance.CreateConnection())
+            foreach (string dbName in new[] { EsDatabase.AppDb, "ESSystem" })
             {
-                conn.ConnectionString = "Initial Catalog=" + EsDatabase.AppDb;
-                conn.Open();
-                DbCommand cmd = conn.CreateCommand();
-                cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "BriroDor.PostgreSQL.sql"));
-                cmd.ExecuteNonQuery();
+                using (DbConnection conn = SqlServerDialectFactory.Instance.CreateConnection())
+                {
+                    conn.ConnectionString = "Initial Catalog=" + dbName;
+                    conn.Open();
+                    DbCommand cmd = conn.CreateCommand();
+                    cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "BriroDor.PostgreSQL.sql"));
+                    cmd.ExecuteNonQuery();
+                }
             }
         }
 
@@ -80,6 +83,32 @@ namespace ES_Tests
             string reply = m.Execute(read, "");
             Assert.Equal(new[] { "Item:Apple", "Item:Banana" },
                 reply.Split(new[] { "@_@" }, StringSplitOptions.RemoveEmptyEntries).OrderBy(v => v));
+        }
+
+        [Fact]
+        public void AccountsAreListedPerApplicationAndTheirMenusInOrder()
+        {
+            EsWxMpManager mps = new EsWxMpManager();
+            EsWxMp mp = new EsWxMp { Name = db.Unique("mp"), EsAppId = EsDatabase.AppId, Db = EsDatabase.AppDb };
+            Assert.True(mps.Insert(mp), mps.Err.ErrDescription);
+            Assert.True(mps.Insert(new EsWxMp { Name = db.Unique("other"), EsAppId = EsDatabase.AppId + 1 }), mps.Err.ErrDescription);
+            EsWxMp read = mps.GetAll(EsDatabase.AppId).Single(m => m.Name == mp.Name);
+            Assert.DoesNotContain(mps.GetAll(EsDatabase.AppId), m => m.EsAppId != EsDatabase.AppId);
+
+            EsWxMenuManager menus = new EsWxMenuManager(EsDatabase.AppDb);
+            Assert.True(menus.Insert(new EsWxMenu { WxMpId = read.Id, Name = "Second", OrderNo = 2 }), menus.Err.ErrDescription);
+            Assert.True(menus.Insert(new EsWxMenu { WxMpId = read.Id, Name = "First", OrderNo = 1 }), menus.Err.ErrDescription);
+            Assert.True(menus.Insert(new EsWxMenu { WxMpId = read.Id + 1000000, Name = "Elsewhere", OrderNo = 0 }), menus.Err.ErrDescription);
+            Assert.Equal(new[] { "First", "Second" }, menus.GetAll(read.Id).Select(m => m.Name));
+        }
+
+        [Fact]
+        public void ATableOfTheApplicationIsReadWithItsFields()
+        {
+            ESDBTable dt = new EsWxDataTablesESManager().GetAll(st, 0).SingleOrDefault(t => t.RealName == table.Name);
+            Assert.NotNull(dt);
+            Assert.Equal(table.Name, new EsWxDataSourceESManager().GetDsTable(st, dt.Id).RealName);
+            Assert.Equal(new[] { "Item" }, new EsWxDataFieldManager(EsDatabase.AppDb).GetAll(dt.Id).Select(f => f.FldName));
         }
     }
 }

@@ -30,3 +30,24 @@ create table if not exists WxReplyFill (
     ColNo int, DataType int, AllowHtmlCode boolean default false);
 
 create or replace view ViewWxReplyRule as select * from WxReplyRule;
+
+-- The official accounts: EsWxMpManager reads them from ESSystem, where this script is run as well.
+create table if not exists WxMp (
+    Id serial primary key, Name varchar(100), EsAppId int, MpType int default 1, WxAccount varchar(100),
+    WxAppId varchar(100), WxAppSecret varchar(200), Token varchar(100), EncodingAESKey varchar(100), Url varchar(500),
+    DefaultReply text, Db varchar(100));
+
+create or replace view ViewWxMp as select * from WxMp;
+
+create table if not exists WxMenu (
+    Id serial primary key, WxMpId int, Name varchar(100), SuperId int default 0, MenuType int, LinkObjId int,
+    LinkObjName varchar(100), LinkUrl varchar(500), OrderNo int, Level int);
+
+create or replace view ViewWxMenu as select * from WxMenu;
+
+create table if not exists WxFan (
+    Id serial primary key, Name varchar(100), OpenId varchar(100), WxAccount varchar(100), Mobile varchar(50),
+    Region varchar(100), Tags varchar(200), Remark varchar(500), FollowTime timestamp default localtimestamp,
+    MobileOS varchar(50));
+
+create or replace view ViewWxFan as select * from WxFan;
