@@ -22,7 +22,7 @@ using StackExchange.Redis;
 
 namespace EsWeb.Controllers
 {
-    public class BaseApiController : BaseController
+    public partial class BaseApiController : BaseController
     {
         private Thread m_oThread;
         public CESErrorEx m_err = new CESErrorEx();

@@ -38,9 +38,11 @@ namespace EsWeb.Controllers
                     return Api(new { errType = CESEnum_LoginErrResult.kLoginUserNotExists });
                 }
                 
-                if (!repo.SetVerCode(user.Login, 5, ref code, ref bSentEmail))
+                ESUser1Repo repo1 = new ESUser1Repo();
+                repo1.Connect(conn, "", "");
+                if (!repo1.SetVerCode(user.Login, 5, ref code))
                 {
-                    EchoError(repo);
+                    EchoError(repo1);
                 }
                 string head = user.Name + "," + user.Id + "," + user.MobilePhone;
                 repo.SendVerCode(head, code, 5);

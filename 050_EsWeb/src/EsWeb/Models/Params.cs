@@ -251,4 +251,25 @@ namespace EsWeb.Models
         public string LoginServer { get; set; }
         public string BIUrl { get; set; }
     }
+
+    /// <summary>The mobile login's request (MbLogin IESWebLogin's "login"), with the server it goes to and the answer's error.</summary>
+    public class LoginInfoParam
+    {
+        public string Host { get; set; }
+        public int Port { get; set; }
+        public string Db { get; set; }
+        public string Uid { get; set; }
+        public string Pwd { get; set; }
+        public bool RememberPwd { get; set; }
+        public string VerCode { get; set; }
+        public string AppServer { get; set; }
+        public int WxAgentId { get; set; }
+        public long DingAgentId { get; set; }
+        public bool BindWxUid { get; set; }
+        public string WxUid { get; set; }
+        public bool BindWxOpenId { get; set; }
+        public string MiniOpenId { get; set; }
+        public string FromMenuId { get; set; }
+        public CESEnum_LoginErrResult LoginErr { get; set; }
+    }
 }

@@ -128,6 +128,21 @@ namespace EsWeb.Models
         }
 
         /// <summary>
+        /// What a new password must be, by the login rule of database db (the connection's own when empty): its
+        /// least length, mixed case, digits and letters, special characters; null when the rule can't be read.
+        /// </summary>
+        public static object GetPwdTip(CESTypeConnState st, string db)
+        {
+            if (!string.IsNullOrEmpty(db)) st.db = db;
+            var repo = new ESGlobalSafeRepo();
+            repo.Connect(st);
+            var rule = repo.GetLoginRule();
+            if (rule == null) return null;
+            return new { minLen = rule.PwdMinLen, caseMixed = rule.PwdCaseMixed, numCharMixed = rule.PwdNumCharMixed,
+                specialChars = rule.PwdHasSpecialChar ? rule.SpecialChars : "" };
+        }
+
+        /// <summary>
         /// The database's favicon: the layout's icon (a data URL or Base64 image) written to path when the file is
         /// missing or older than the layout; the file's URL, or "" when the layout has no icon.
         /// </summary>
