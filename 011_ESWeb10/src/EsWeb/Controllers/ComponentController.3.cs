@@ -49,7 +49,7 @@ namespace EsWeb.Controllers
             std.ValSet.Clear();
             std.ClearGradeFlds();
             std.Ds.DsType = (CESEnum_DsType)ds.DsType;
-            if (std.Ds.DsType == CESEnum_DsType.Apphisdb)
+            if (std.Ds.DsType == (int)CESEnum_DsType.Apphisdb)
             {
                 Stack<StdTreeItemParam> stack = new Stack<StdTreeItemParam>();
                 //从根item开始循环压栈
@@ -158,7 +158,7 @@ namespace EsWeb.Controllers
         {
             ESStdTree std = FillStdTree(0, ds, codeLen, codeFldId, dispFldId, ordType, ordBy, keyFldId, fKeyFldId, style, leafOnly, distinct, otherCanUpd, splitChar, gradeFlds, items, codeFldName, dispFldName, keyFldName, fKeyFldName, sortFlds);
             // Only a data-set source needs its SQL built before the local data is created.
-            if (std.Ds.DsType == CESEnum_DsType.AppDb) std.GetSql(st);
+            if (std.Ds.DsType == (int)CESEnum_DsType.AppDb) std.GetSql(st);
             ESStdTreeRepo ss = new ESStdTreeRepo();
             ss.Connect(st, "", "");
             int bn = 0;

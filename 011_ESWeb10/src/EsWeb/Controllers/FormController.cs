@@ -210,11 +210,11 @@ namespace EsWeb.Controllers
             foreach (CESType_ESMenuItem it in dataM)
             {
                 MenuItem l2 = a;
-                if (it.ObjType == CESEnum_objType.objBanner)
+                if (it.ObjType == (int)CESEnum_objType.objBanner)
                 {
                     continue;
                 }
-                if (!useBI && it.ObjType == CESEnum_objType.objDashBoard)
+                if (!useBI && it.ObjType == (int)CESEnum_objType.objDashBoard)
                 {
                     continue;
                 }
@@ -260,7 +260,7 @@ namespace EsWeb.Controllers
                     tmp1home = it;
                 }
                 MenuItem l2 = a;
-                if (it.ObjType == CESEnum_objType.objBanner)
+                if (it.ObjType == (int)CESEnum_objType.objBanner)
                 {
                     var c = l4.Children;
                     c.Add(new MenuItem()
@@ -271,7 +271,7 @@ namespace EsWeb.Controllers
                     });
                     continue;
                 }
-                if (!useBI && it.ObjType == CESEnum_objType.objDashBoard)
+                if (!useBI && it.ObjType == (int)CESEnum_objType.objDashBoard)
                 {
                     continue;
                 }
@@ -307,12 +307,12 @@ namespace EsWeb.Controllers
                 var l5 = new MenuItem()
                 {
                     Name = it.Name,
-                    Type = it.ObjType == CESEnum_objType.objDashBoard ? "BI" : it.ItmType,
-                    Data = it.ObjType == CESEnum_objType.objDashBoard ? new { url = string.Format(biurlfmt, it.Id) } : null,
+                    Type = it.ObjType == (int)CESEnum_objType.objDashBoard ? "BI" : it.ItmType,
+                    Data = it.ObjType == (int)CESEnum_objType.objDashBoard ? new { url = string.Format(biurlfmt, it.Id) } : null,
                     Id = it.Id,
                     Icon = icopath
                 };
-                if (it.ObjType == CESEnum_objType.objUnknown)
+                if (it.ObjType == (int)CESEnum_objType.objUnknown)
                 {
                     // A template marked false in the web-fillable map loses the "C" from its item
                     // type.
@@ -333,7 +333,7 @@ namespace EsWeb.Controllers
                     l2.Children.Add(l5);
                 }
                 //add condition
-                if (it.ObjType == CESEnum_objType.objUnknown || it.ObjType == CESEnum_objType.objQry)
+                if (it.ObjType == (int)CESEnum_objType.objUnknown || it.ObjType == (int)CESEnum_objType.objQry)
                 {
                     // Attaches the saved filters of this template or query beneath its menu entry.
                     // The "-qry" suffix depends on the entry's type being "V".
@@ -351,13 +351,13 @@ namespace EsWeb.Controllers
                 }
                 // For BI items the URL built with biurlfmt is overwritten here, from a fresh home
                 // lookup, with the token placed before objId.
-                if (it.ObjType == CESEnum_objType.objDashBoard)
+                if (it.ObjType == (int)CESEnum_objType.objDashBoard)
                 {
                     l5.Type = "BI";
                     l5.Id = it.Id;
                     l5.Data = new { url = CacheHelper.GetESHome(st, false).GetBIUrl(st.server) + "/Home/Board?QZToken=" + st.loginInfo.authToken + "&objId=" + it.Id };
                 }
-                if (it.ObjType == CESEnum_objType.objBanner)
+                if (it.ObjType == (int)CESEnum_objType.objBanner)
                 {
                     l5.Type = it.ItmType;
                     l5.Id = it.Id;

@@ -446,7 +446,7 @@ namespace EsWeb.Controllers
                 if (reqData.fillerType == 0)
                 {
                     ESUser user = users.Find(o => o.Name.ToLower() == reqData.filler.ToLower());
-                    if (user == null || user.AccState == CESEnum_UserState.locked)
+                    if (user == null || user.AccState == (int)CESEnum_UserState.locked)
                     {
                         Models.StateManager.log.log("NewCase :" + string.Format(Util.GetString(Resources.res.ResourceManager, "R84724", "填报人 {0} 不存在或已停用"), reqData.filler));
                         return Api(new ResponeBase(string.Format(Util.GetString(Resources.res.ResourceManager, "R84724", "填报人 {0} 不存在或已停用"), reqData.filler)));
@@ -627,7 +627,7 @@ namespace EsWeb.Controllers
                                 if (reqData.fillerType == 1 && rtTable.Style == CESEnum_TabStyle.unknown && reqData.filler == $"{dt.dtName}.{fld.fldName}")
                                 {
                                     ESUser user = users.Find(o => o.Name.ToLower() == v.ToLower());
-                                    if (user == null || user.AccState == CESEnum_UserState.locked)
+                                    if (user == null || user.AccState == (int)CESEnum_UserState.locked)
                                     {
                                         // A bad filler is only recorded. The record is still saved
                                         // below, with filler left at 0.
