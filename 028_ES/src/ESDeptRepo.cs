@@ -60,6 +60,19 @@ public class ESDeptRepo : BOSet
         return GetDept(0);
     }
 
+    /// <summary>The department with this id, or null (none, or an error in ErrInfo).</summary>
+    /// <param name="withAddProp">As in GetOne by number: the added properties are not read.</param>
+    public ESDept GetOne(int deptId, bool withAddProp = false)
+    {
+        ClearValues();
+        MainTable.SetFilter("DeptId", deptId);
+        if (!GetOne(true) || MainTable.RecordNum == 0)
+        {
+            return null;
+        }
+        return GetDept(0);
+    }
+
     /// <summary>Departments under superId (-1: all), limited to the comma list deptIds when it is given; null on an error.</summary>
     public ESDepts GetList(int superId = -1, string deptIds = "")
     {

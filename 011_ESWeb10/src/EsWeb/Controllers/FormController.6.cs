@@ -478,7 +478,7 @@ namespace EsWeb.Controllers
                             var eleT = (XmlElement)eleTs.Item(i - 1);
                             rmt = rtts.Item(eleT.GetAttribute("name"));
                         }
-                        eleData.SetAttribute("rttId", rmt.Id);
+                        eleData.SetAttribute("rttId", rmt.Id.ToString());
                         truncDatasArr.Add(rmt.RealName);
 
                         //rows - small fields

@@ -63,6 +63,12 @@ namespace EsWeb.Models
             return v ?? dft;
         }
 
+        public static int GetSetting(string key, int dft)
+        {
+            int v;
+            return int.TryParse(WebConfigurationManager.AppSettings[key], out v) ? v : dft;
+        }
+
         public static void WriteSetting(string key, string value)
         {
             WriteSetting(new Dictionary<string, string> { { key, value } });
@@ -307,6 +313,11 @@ namespace EsWeb.Models
         public static string getNodeAttr(this XmlElement node, string name, string dft = "")
         {
             return GetAttribute(node, name, dft);
+        }
+
+        public static int getNodeAttr(this XmlElement node, string name, int dft)
+        {
+            return GetAttributeInt(node, name, dft);
         }
 
         public static string GetAttribute(this XmlNode node, string name)
