@@ -218,7 +218,7 @@ namespace EsWeb.Utility.ESWebCore
                     || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logIESWeb
                     || m_conn.loginInfo.loginType == CESEnum_LoginType.logPC || m_conn.loginInfo.loginType == CESEnum_LoginType.logUnknow
                     || m_conn.loginInfo.loginType == CESEnum_LoginType.logWpsJsCln;
-                foreach (var table in Tabs)
+                foreach (XlTable table in Tabs)
                 {
                     foreach (var field in table.Flds)
                     {

@@ -518,7 +518,7 @@ namespace EsWeb.Utility.ESWebCore
             b1.SetFldValue("kk", kk, kk);
             // The single record is written as an update keyed on kk, unlike the row tables which
             // delete and reinsert.
-            b1.Update2DB(pk: "kk");
+            b1.Update2DB(keyFlds: "kk");
         }
 
         /// <summary>
@@ -588,11 +588,11 @@ namespace EsWeb.Utility.ESWebCore
                     }
                     if (dbType_((CESEnum_BaseType)int.Parse(r.GetAttribute("bt"))) == CLDBCommon.ESDataTypes.dtDateTime && VBFuncs.IsNumeric(vv))
                     {
-                        b1.SetFldValue("F" + r.GetAttribute("i"), VBFuncs.numToDate(vv), rn - 1, pvalueonly: true);
+                        b1.SetFldValue("F" + r.GetAttribute("i"), VBFuncs.numToDate(vv), rn - 1, getOldV: false);
                     }
                     else
                     {
-                        b1.SetFldValue("F" + r.GetAttribute("i"), vv, rn - 1, pvalueonly: true);
+                        b1.SetFldValue("F" + r.GetAttribute("i"), vv, rn - 1, getOldV: false);
                     }
                 }
 
@@ -704,11 +704,11 @@ namespace EsWeb.Utility.ESWebCore
                     {
                         if (dbType_(iPkType) == CLDBCommon.ESDataTypes.dtDateTime && VBFuncs.IsNumeric(v))
                         {
-                            b1.SetFldValue("F" + iPkId, VBFuncs.numToDate(v), rn - 1, pvalueonly: true);
+                            b1.SetFldValue("F" + iPkId, VBFuncs.numToDate(v), rn - 1, getOldV: false);
                         }
                         else
                         {
-                            b1.SetFldValue("F" + iPkId, v, rn - 1, pvalueonly: true);
+                            b1.SetFldValue("F" + iPkId, v, rn - 1, getOldV: false);
                         }
                     }
                 }
@@ -728,11 +728,11 @@ namespace EsWeb.Utility.ESWebCore
                             {
                                 if (dbType_(bt) == CLDBCommon.ESDataTypes.dtDateTime && VBFuncs.IsNumeric(vv))
                                 {
-                                    b1.SetFldValue("F" + r.GetAttribute("i"), VBFuncs.numToDate(vv), rn - 1, pvalueonly: true);
+                                    b1.SetFldValue("F" + r.GetAttribute("i"), VBFuncs.numToDate(vv), rn - 1, getOldV: false);
                                 }
                                 else
                                 {
-                                    b1.SetFldValue("F" + r.GetAttribute("i"), vv, rn - 1, pvalueonly: true);
+                                    b1.SetFldValue("F" + r.GetAttribute("i"), vv, rn - 1, getOldV: false);
                                 }
                             }
                         }
@@ -764,10 +764,10 @@ namespace EsWeb.Utility.ESWebCore
                     }
 
 
-                    b1.SetFldValue("rn", xt, rn - 1, pvalueonly: true);
+                    b1.SetFldValue("rn", xt, rn - 1, getOldV: false);
                     if (headmark == 0)
                     {
-                        b1.SetFldValue("cn", yt, rn - 1, pvalueonly: true);
+                        b1.SetFldValue("cn", yt, rn - 1, getOldV: false);
                     }
                     rn++;
                 }
