@@ -150,7 +150,7 @@ namespace EsWeb.Controllers
                     }
                 }
                 // A range whose tab id matches no runtime table produces no table range.
-                var tab = tableList.FirstOrDefault(_t => _t.TabId == rng.TabId);
+                var tab = tableList.FirstOrDefault(_t => _t.Id == rng.TabId);
                 if (tab != null)
                 {
                     MbFormTable ft = null;

@@ -263,9 +263,9 @@ namespace EsWeb.Controllers
             };
             var tbls = GetESRtTablesWord(rtId).Select(m => new
             {
-                tblName = m.TableName, tblId = m.TableId, flds = m.Fields.Select(f => new
+                tblName = m.Name, tblId = m.TableId, flds = m.Fields.Select(f => new
                 {
-                    fldName = f.FieldName,
+                    fldName = f.Name,
                     baseType = f.BaseType,
                     fldId = f.FieldId,
                     idFld = f.IdFld,

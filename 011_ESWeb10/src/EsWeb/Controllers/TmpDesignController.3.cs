@@ -27,7 +27,7 @@ namespace EsWeb.Controllers
             // a null reference.
             ESRtTable rt = rtRepo.GetOne(rttId);
             int rtfId = ConvertHelper.ToInt32(Request["RtfId"]);
-            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.RtfId == rtfId);
+            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.Id == rtfId);
 
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(thisConn.m_stateForEsCore3, "", "");
@@ -124,7 +124,7 @@ namespace EsWeb.Controllers
             rtRepo.Connect(thisConn.m_stateForEsCore3, "", "");
             ESRtTable rt = rtRepo.GetOne(rttId);
             int rtfId = ConvertHelper.ToInt32(Request["RtfId"]);
-            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.RtfId == rtfId);
+            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.Id == rtfId);
 
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(thisConn.m_stateForEsCore3, "", "");
@@ -155,7 +155,7 @@ namespace EsWeb.Controllers
             rtRepo.Connect(thisConn.m_stateForEsCore3, "", "");
             ESRtTable rt = rtRepo.GetOne(rttId);
             int rtfId = ConvertHelper.ToInt32(Request["RtfId"]);
-            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.RtfId == rtfId);
+            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.Id == rtfId);
 
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(thisConn.m_stateForEsCore3, "", "");
@@ -177,7 +177,7 @@ namespace EsWeb.Controllers
             ESRtTable rt = rtRepo.GetOne(rttId);
 
             int rtfId = ConvertHelper.ToInt32(Request["RtfId"]);
-            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.RtfId == rtfId);
+            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.Id == rtfId);
 
             string exp = Request["exp"];
             rtf.NotNullCond.Cond = exp;
@@ -210,7 +210,7 @@ namespace EsWeb.Controllers
             rtRepo.Connect(thisConn.m_stateForEsCore3, "", "");
             ESRtTable rt = rtRepo.GetOne(rttId);
             int rtfId = ConvertHelper.ToInt32(Request["RtfId"]);
-            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.RtfId == rtfId);
+            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.Id == rtfId);
 
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(thisConn.m_stateForEsCore3, "", "");
@@ -251,7 +251,7 @@ namespace EsWeb.Controllers
             ESRtTableRepo rtRepo = new ESRtTableRepo();
             rtRepo.Connect(thisConn.m_stateForEsCore3, "", "");
             ESRtTable rt = rtRepo.GetOne(rttId);
-            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.RtfId == rtfId);
+            ESRtField rtf = rt.Fields.FirstOrDefault(x => x.Id == rtfId);
 
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(thisConn.m_stateForEsCore3, "", "");
