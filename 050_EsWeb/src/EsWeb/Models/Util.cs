@@ -431,6 +431,17 @@ namespace EsWeb.Models
             return double.TryParse(o.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, out var d) ? (int)d : dft;
         }
 
+        /// <summary>The items of a list written as text, sep between them (empty items dropped).</summary>
+        public static List<string> ToList(this string s, char sep)
+        {
+            return (s ?? "").Split(new[] { sep }, StringSplitOptions.RemoveEmptyEntries).ToList();
+        }
+
+        public static List<T> ToList<T>(string s, char sep)
+        {
+            return ToList(s, sep).Select(x => (T)Convert.ChangeType(x, typeof(T), CultureInfo.InvariantCulture)).ToList();
+        }
+
         /// <summary>The items of a list separated by sep (empty items dropped).</summary>
         public static string[] ToArray(string s, string sep)
         {

@@ -217,7 +217,7 @@ namespace EsWeb.Utility
                 if (wb.thisBook.RulesPreSave != null && wb.thisBook.RulesPreSave.Count > 0)
                 {
                     wb.ApplyRulesOnAutoIdsBeforeSave();
-                    wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList());
+                    wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList(), null);
                     if (!wb.moBaseBook.xl_2_localDb(null))
                     {
                         pushErr_(-1, wb.moBaseBook.ErrDescription);
@@ -319,7 +319,7 @@ namespace EsWeb.Utility
                         if (wb.thisBook.RulesPreSave != null && wb.thisBook.RulesPreSave.Count > 0)
                         {
                             wb.ApplyRulesOnAutoIdsBeforeSave();
-                            wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList());
+                            wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList(), null);
                             if (!wb.moBaseBook.xl_2_localDb(null))
                             {
                                 pushErr_(wb.ErrNumber, string.Format(error, "ReSave", db, rcId, wb.thisBook.RtName, wb.moBaseBook.ErrDescription));

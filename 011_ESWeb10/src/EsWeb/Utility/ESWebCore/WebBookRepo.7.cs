@@ -204,7 +204,7 @@ namespace EsWeb.Utility.ESWebCore
                         if (h.ContainsKey(sKey))
                         {
                             s = h[sKey];
-                            f_appItemToList(sVal, ref s, ",");
+                            Pubfunc.f_appItemToList(sVal, ref s, ",");
                             h[sKey] = s;
                         }
                         else
@@ -260,7 +260,7 @@ namespace EsWeb.Utility.ESWebCore
                         if (h.ContainsKey(sKey))
                         {
                             s = h[sKey];
-                            f_appItemToList(sVal, ref s, ",");
+                            Pubfunc.f_appItemToList(sVal, ref s, ",");
                             h[sKey] = s;
                         }
                         else
@@ -275,7 +275,7 @@ namespace EsWeb.Utility.ESWebCore
                             if (m_hBarcodeTabs.ContainsKey(skeyt))
                             {
                                 svalt = m_hBarcodeTabs[skeyt];
-                                f_appItemToList(skeyf, ref svalt, ",");
+                                Pubfunc.f_appItemToList(skeyf, ref svalt, ",");
                                 m_hBarcodeTabs[skeyt] = svalt;
                             }
                             else
