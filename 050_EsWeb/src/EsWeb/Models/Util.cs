@@ -269,9 +269,11 @@ namespace EsWeb.Models
 
         #region XML
 
-        public static void SetAttribute(XmlNode node, string name, object value)
+        /// <summary>Sets the attribute (true/false as 1/0, enum members as their numbers); the node, for chaining.</summary>
+        public static XmlNode SetAttribute(XmlNode node, string name, object value)
         {
             ((XmlElement)node).SetAttribute(name, value == null ? "" : (value is bool b ? (b ? "1" : "0") : value is Enum ? ((int)value).ToString() : Convert.ToString(value, CultureInfo.InvariantCulture)));
+            return node;
         }
 
         public static string GetAttribute(XmlNode node, string name, string dft = "")
