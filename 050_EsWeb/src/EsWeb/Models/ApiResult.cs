@@ -22,4 +22,17 @@ namespace EsWeb.Models
             response.Write(JsonConvert.SerializeObject(new { ret, msg, data }, Util._jsonSerializerSettings));
         }
     }
+
+    /// <summary>An error the mobile form sends back as JSON text, with the same ret and msg as ApiResult.</summary>
+    public class MoAjaxResult_Err<TRet, TMsg>
+    {
+        public TRet ret;
+        public TMsg msg;
+
+        public MoAjaxResult_Err(TRet ret, TMsg msg)
+        {
+            this.ret = ret;
+            this.msg = msg;
+        }
+    }
 }
