@@ -414,7 +414,7 @@ namespace EsWeb.Models
             // applied afterwards by CopyFrom.
             if ((!string.IsNullOrEmpty(rcId) || !string.IsNullOrEmpty(wiId)) && flag != "copy")
             {
-                if (!(m_oBaseBook.CaseOpen(rcId, wiId, false, sLastKK, TransPara, sReadOnly, isLink, ignoreNfsErr: ignoreNfsErr, cesm: oESM, noCheckAuth: noCheckAuth)))
+                if (!(m_oBaseBook.CaseOpen(rcId, wiId, false, sLastKK, TransPara, sReadOnly, isLink, ignoreNfsErr: ignoreNfsErr, esm: oESM, noCheckAuth: noCheckAuth)))
                 {
                     m_err.SetError(m_oBaseBook.ErrNumber, m_oBaseBook.ErrDescription);
                     if (m_oBaseBook != null && m_oBaseBook.thisBook != null)
@@ -426,7 +426,7 @@ namespace EsWeb.Models
             }
             else
             {
-                if (!m_oBaseBook.CaseNew(rtId, sLastKK, TransPara, isLink, st.loginInfo.userId, 0, cesm: oESM, userTmpAcl: userTmpAcl))
+                if (!m_oBaseBook.CaseNew(rtId, sLastKK, TransPara, isLink, st.loginInfo.userId, 0, esm: oESM, userTmpAcl: userTmpAcl))
                 {
                     m_err.SetError(m_oBaseBook.ErrNumber, m_oBaseBook.ErrDescription);
                     return null;
