@@ -125,6 +125,8 @@ public enum CESEnum_BaseType : int {
     esBaseTypeLink = 7,
     esBaseTypeNText = 8,
     esBaseTypeFpTmp = 11,
+    // The spellings of MiviBex.BLL.
+    BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -351,6 +353,7 @@ public enum CESEnum_FWSendState : int {
     /// </summary>
     All = -1,
     Wait = 0,
+    Ready = Wait,
     Succ = 1,
     Fail = 2,
 }
@@ -558,6 +561,7 @@ public enum CESEnum_LogType : int {
     UserOperation = 1,
     ErrorOccur = 2,
     Backup = 3,
+    insertRecord = UserOperation, // MiviBex.Web's spelling
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
@@ -861,6 +865,7 @@ public enum CESEnum_SyncScheState : int {
     Doing = 3,
 }
 public enum CESEnum_Syncop : int {
+    esopUnDefine = -1,
     esopRegist = 0,
     esopChangeServerName = 1,
 }
@@ -988,6 +993,8 @@ public enum CESEnum_SysId : int {
     SysIdFsApp = 95,
     SysIdWebApiSetting = 96,
     SysIdOAuthToken = 97,
+    // The spellings of MiviBex.BLL.
+    ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,

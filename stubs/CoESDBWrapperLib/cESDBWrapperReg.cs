@@ -15,6 +15,9 @@ namespace CoESDBWrapperLib_x64
             int isWeb, string sesId, string clnVersion, out int feature, out int un, out int licType);
         bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
             int isLocal, int isWeb, string language);
+        bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture);
+        bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh);
+        bool A1F34FD();
     }
 
     public class cESDBWrapperRegClass : cESDBWrapperReg
@@ -43,6 +46,21 @@ namespace CoESDBWrapperLib_x64
             return "";
         }
 
+        /// <summary>The licence and edition check of a web login (MiviBex): refuses.</summary>
+        public bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture)
+        {
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The same check giving the licensed feature level and edition: refuses, with none.</summary>
+        public bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh)
+        {
+            feature = edition = mainJlh = 0;
+            Refuse();
+            return false;
+        }
+
         /// <summary>The licence date: never given.</summary>
         public bool D6D7BD26(out int year, out int month, out int day)
         {
@@ -65,6 +83,13 @@ namespace CoESDBWrapperLib_x64
         /// <summary>A bare connect through the wrapper, for its error text: refuses.</summary>
         public bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
             int isLocal, int isWeb, string language)
+        {
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The licence check before a new application database is initialised: refuses.</summary>
+        public bool A1F34FD()
         {
             Refuse();
             return false;

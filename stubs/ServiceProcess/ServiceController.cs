@@ -1,7 +1,9 @@
 // Stand-in for the Windows service controller (System.ServiceProcess), which can't reach a Windows
-// service here: the members NfsSvrConfig calls to restart the file server's service, and EsWeb's Service
-// (ESSysAdmin) to find and stop one. Each named
-// service keeps its status for the process; Start and Stop take effect at once.
+// service here: the members NfsSvrConfig and GalteNia's modService call, the database tools'
+// modService (is a service installed?) and EsWeb's Service (ESSysAdmin: stop one). Each named service keeps its status for the process; Start
+// and Stop take effect at once. A service that was never started or stopped here is installed when
+// the service database names it, as on Windows: a key of its name under
+// HKLM\SYSTEM\CurrentControlSet\Services (Mono's registry); any other makes Status throw.
 using System;
 using System.Collections.Generic;
 
@@ -44,10 +46,14 @@ namespace System.ServiceProcess
         {
             lock (statuses)
             {
-                var list = new List<ServiceController>();
-                foreach (var name in statuses.Keys) list.Add(new ServiceController(name));
+                List<ServiceController> list = new List<ServiceController>();
+                foreach (string name in statuses.Keys) list.Add(new ServiceController(name));
                 return list.ToArray();
             }
+        }
+
+        public void Dispose()
+        {
         }
 
         public void Close()
@@ -61,7 +67,12 @@ namespace System.ServiceProcess
                 lock (statuses)
                 {
                     ServiceControllerStatus status;
-                    return statuses.TryGetValue(serviceName, out status) ? status : ServiceControllerStatus.Stopped;
+                    if (statuses.TryGetValue(serviceName, out status)) return status;
+                }
+                using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SYSTEM\CurrentControlSet\Services\" + serviceName))
+                {
+                    if (k == null) throw new InvalidOperationException("Service " + serviceName + " was not found on computer '.'.");
+                    return ServiceControllerStatus.Stopped;
                 }
             }
         }
