@@ -40,7 +40,7 @@ namespace EsWeb.Utility.ESWebCore
         public static ESUsers GetUsers(CESTypeConnState st, string roleName = "", int roleId = 0, int uType = -1, string deptIds = "",
     bool withSubDept = false, string inUserIds = "", bool validOnly = false, int mgrId = 0)
         {
-            ESDm.ESUserRepo repo = new ESDm.ESUserRepo();
+            ESUserRepo repo = new ESUserRepo();
             repo.Connect(st, "", "");
             var users = repo.GetList(roleName, roleId, uType, deptIds, withSubDept, inUserIds, validOnly, mgrId);
             if (users == null) throw new Exception(repo.ErrDescription);
@@ -57,7 +57,7 @@ namespace EsWeb.Utility.ESWebCore
             acctDay = 0;
             un = 5;
             userOpt = null;
-            ESDm.ESUserRepo userRepo = new ESDm.ESUserRepo();
+            ESUserRepo userRepo = new ESUserRepo();
             userRepo.Connect(st, "", "");
             ESUser u = userRepo.GetOne(st.loginInfo.userId);
             if (u == null) throw new Exception(userRepo.ErrDescription);
@@ -89,7 +89,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 st.dbMajorVersion = DBHelper.GetSqlServerVer(st);
             }
-            ESDm.ESHomeRepo homeRepo = new ESDm.ESHomeRepo();
+            ESHomeRepo homeRepo = new ESHomeRepo();
             homeRepo.Connect(st, "", "");
             // h is used without a null check, so a missing home record throws here.
             var h = homeRepo.GetOne();
@@ -114,7 +114,7 @@ namespace EsWeb.Utility.ESWebCore
         }
         public static void AddLog(CESTypeConnState st, ESLogItem log)
         {
-            ESDm.ESLogRepo repo = new ESDm.ESLogRepo();
+            ESLogRepo repo = new ESLogRepo();
             repo.Connect(st, "", "");
             repo.Add(log);
         }
