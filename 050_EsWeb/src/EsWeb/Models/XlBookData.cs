@@ -70,6 +70,12 @@ namespace EsWeb.Models
         public string fp;
         public string fpb;
         public string igc;
+
+        /// <summary>A copy of the cell, for a cell that takes another's place (rows moved up or down).</summary>
+        public cell Clone()
+        {
+            return (cell)MemberwiseClone();
+        }
     }
 
     /// <summary>A sheet of a web book: its size, the sizes of rows and columns, the merged and print areas, and how it
@@ -158,7 +164,7 @@ namespace EsWeb.Models
         public int rtfId;
         public string rtId;
         public int rttId;
-        public string signId;
+        public int signId;
     }
 
     /// <summary>The header cell of a sheet's auto filter.</summary>

@@ -678,7 +678,7 @@ namespace EsWeb.Utility.ESWebCore {
             // Marking the sign record of the same table as changed lets it be saved later. Without
             // a record for that table, nothing is flagged.
             if (m_oSignRcs != null) {
-                var oSignRc = m_oSignRcs.FirstOrDefault(p => p.rttId == iRttId);
+                var oSignRc = m_oSignRcs.FirstOrDefault(p => p.RttId == iRttId);
                 if (oSignRc != null) {
                     oSignRc.changed = true;
                 }
