@@ -1207,11 +1207,11 @@ namespace EsWeb.Utility.ESWebCore
                         toDel.Add(new Tuple<string, int, int>(v, row, col));
                      }
                      v = "";
-                     m_oJsBookData.SetFld(cfld, "", clearLock : unlockRng, clearDD : clearDD);
+                     m_oJsBookData.SetFld(cfld, "", unlock: unlockRng, clrDD: clearDD);
                   }
                   else if (unlockRng || clearDD)
                   {
-                     m_oJsBookData.SetFld(cfld, clearLock: unlockRng, clearDD: clearDD);
+                     m_oJsBookData.SetFld(cfld, unlock: unlockRng, clrDD: clearDD);
                   }  
 
                }
