@@ -125,11 +125,11 @@ namespace EsWeb.Utility.ESWebCore
 
             if (!CallOnOpenCase)
             {
-                this.calFormulasOnExpened(isDirect: true, 
+                this.calFormulasOnExpened(isInsert: true, 
                     insertFlag: insertFlag,
-                        changedCellStart: (CopyFromRc >= bottomRC) ? CopyFromRc : CopyFromRc + 1, 
-                        insertNum: (CopyFromRc >= bottomRC) ? insertRowNum + 1 : insertRowNum, 
-                        curRptSheet:sheetId + 1);
+                        insertIdx: (CopyFromRc >= bottomRC) ? CopyFromRc : CopyFromRc + 1, 
+                        lNum: (CopyFromRc >= bottomRC) ? insertRowNum + 1 : insertRowNum, 
+                        iSheetNo: sheetId + 1);
                 this.calFormatConditions_All();
             }
             //扩展行中 有公式引用 扩展前的数据， 在bottomRC  小于 CopyFromRC 时（公式在数据区最后一行的下面，而不是数据区内），应填写到 扩展新行 上
