@@ -48,7 +48,7 @@ namespace EsWeb.Controllers
             // from the request and no longer holds entries the client removed.
             std.ValSet.Clear();
             std.ClearGradeFlds();
-            std.Ds.DsType = (CESEnum_DsType)ds.DsType;
+            std.Ds.DsType = (int)(CESEnum_DsType)ds.DsType;
             if (std.Ds.DsType == (int)CESEnum_DsType.Apphisdb)
             {
                 Stack<StdTreeItemParam> stack = new Stack<StdTreeItemParam>();

@@ -271,8 +271,8 @@ namespace EsWeb.Controllers
             {
                 FuncName = ESBase.Consts.mRm.GetString("R84196"),
                 OpDesc = ESBase.Consts.mRm.GetString("R84109") + ":" + tmp.RtName + "," + ESBase.Consts.mRm.GetString("R84196"),
-                AppNo = CESEnum_AppNo.WebUpload,
-                LogType = CESEnum_LogType.UserOperation,
+                AppNo = (int)CESEnum_AppNo.WebUpload,
+                LogType = (int)CESEnum_LogType.UserOperation,
                 RtId = tmp.RtId,
                 RtName = tmp.RtName
             };

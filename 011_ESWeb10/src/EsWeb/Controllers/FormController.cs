@@ -196,7 +196,7 @@ namespace EsWeb.Controllers
                                 m.Id = "outLink" + ol.Id;
                                 m.Menu = ol.ClassName;
                                 m.MenuPath = ol.ClassFullName;
-                                m.ObjType = CESEnum_objType.objBanner;
+                                m.ObjType = (int)CESEnum_objType.objBanner;
                                 m.Path = parapath;
                                 dataM.Add(m);
                             }

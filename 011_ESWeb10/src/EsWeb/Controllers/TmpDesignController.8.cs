@@ -697,7 +697,7 @@ namespace EsWeb.Controllers
             if (schedule.Cycle != CESEnum_TimeUnit.tuMonth) schedule.Months = "";
             // One run per day forces a daily interval of one so repeat settings from the form do
             // not apply.
-            if (schedule.TimesOneDay == 1) { schedule.Interval = 1; schedule.ValUnit = CESEnum_TimeUnit.tuDay; }
+            if (schedule.TimesOneDay == 1) { schedule.Interval = 1; schedule.ValUnit = (int)CESEnum_TimeUnit.tuDay; }
 
             plan.Schedule = schedule;
             if (!afPlanRepo.Save(plan)) EchoError(afPlanRepo);

@@ -161,7 +161,7 @@ namespace EsWeb.Controllers
             repTmp.Connect(st, "", "");
             var newTmp = repTmp.GetOne(rtId, CESEnum_KeyName.esByRt, false, true);
             // The format is set on the loaded object before the sheet protection update uses it.
-            newTmp.FileFormat = CESEnum_fileFormat.xlsx;
+            newTmp.FileFormat = (int)CESEnum_fileFormat.xlsx;
             if (!repTmp.SaveFile(rtId, tmpPath, shXml, CESEnum_fileFormat.xlsx)) //文件及样式数据
             {
                 EchoError(repTmp);
@@ -379,7 +379,7 @@ namespace EsWeb.Controllers
             cTmpRepo tmpRep = new cTmpRepo();
             tmpRep.Connect(st, "", "");
             cTmp tmp = tmpRep.GetOne(rtId, CESEnum_KeyName.esByRt, false, false);
-            tmp.FileFormat = CESEnum_fileFormat.xlsx;
+            tmp.FileFormat = (int)CESEnum_fileFormat.xlsx;
             // shXml is passed as null here, unlike the upload path, so only the file is replaced.
             if (!tmpRep.SaveFile(rtId, tmpPath, null, CESEnum_fileFormat.xlsx))//文件及样式数据
             {

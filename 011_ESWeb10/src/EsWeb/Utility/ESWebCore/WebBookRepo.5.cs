@@ -614,7 +614,7 @@ namespace EsWeb.Utility.ESWebCore
 
             //'设cell的属性·······
             oCell.ts = ((int) rtFld.Parent.Style).ToString(); //21
-            enBaseType = rtFld.BaseType; //2
+            enBaseType = (Enum_baseType)rtFld.BaseType; //2
             oCell.bt = ((int) enBaseType).ToString();
             oCell.sbt = rtFld.SpecialBaseType.ToString(); //0
             // fpb is "1" only when property binds exist; otherwise it is null rather than "0".

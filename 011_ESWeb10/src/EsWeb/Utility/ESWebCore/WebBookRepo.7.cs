@@ -423,7 +423,7 @@ namespace EsWeb.Utility.ESWebCore
                         // Fields named in formulaFlds hold formula text; their non-empty values
                         // are collected and inserted as formulas after all cells are filled.
                         isNoNull = Util.ItemExists(formulaFlds, fldName, ",");
-                        byte BaseType = fld.BaseType;
+                        byte BaseType = (byte)fld.BaseType;
 
                         if (lockFlds.Length > 0)
                         {

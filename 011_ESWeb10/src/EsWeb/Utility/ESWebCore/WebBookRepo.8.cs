@@ -340,7 +340,7 @@ namespace EsWeb.Utility.ESWebCore
                     {
                         continue;
                     }
-                    int bType = f.BaseType;
+                    int bType = (int)f.BaseType;
                     IsCalcuField = Pubfunc.f_itemExists(fNameDisp, formulaFlds, ",");
                     if (lockFlds.Length > 0)
                     {
