@@ -11,7 +11,7 @@ namespace EsWeb.Models
         public string Id;
         public string Name;
         public string Type;
-        public string Data;
+        public object Data;
         public string Icon;
         public string Badge;
         public int ClassId;
