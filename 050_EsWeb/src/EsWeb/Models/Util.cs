@@ -523,10 +523,12 @@ namespace EsWeb.Models
         }
 
         /// <summary>Drops the characters of ignore (a field's formatting characters, such as thousands separators) from value.</summary>
-        public static void IgnoreChar(string ignore, ref string value)
+        public static void IgnoreChar(string ignore, ref object value)
         {
-            if (string.IsNullOrEmpty(ignore) || string.IsNullOrEmpty(value)) return;
-            foreach (var ch in ignore) value = value.Replace(ch.ToString(), "");
+            if (string.IsNullOrEmpty(ignore) || value == null) return;
+            var s = value.ToString();
+            foreach (var ch in ignore) s = s.Replace(ch.ToString(), "");
+            value = s;
         }
 
         public static string ToRgbString(string oleColor)
