@@ -576,15 +576,15 @@ namespace EsWeb.Utility.ESWebCore
             if (rules.TriggerList.AutoIds.Count > 0)
             {
                 string autoIds = string.Join(",", rules.TriggerList.AutoIds);
-                // The full list keeps order and repeats; the distinct list is projected through
-                // eqm first.
-                string distinctAutoIds = string.Join(",", rules.TriggerList.AutoIds.Select(eqm).Distinct());
+                // The full list keeps order and repeats; the distinct list holds their tables (the part
+                // before '.').
+                string distinctAutoIds = string.Join(",", rules.TriggerList.AutoIds.Select(t => t.Split('.')[0]).Distinct());
                 MakeAutoIdOnFldChged(autoIds, distinctAutoIds, false, null);
             }
             if (rules.TriggerList.Brcodes.Count > 0)
             {
                 string brcodes = string.Join(",", rules.TriggerList.Brcodes);
-                string distinctBrcodes = string.Join(",", rules.TriggerList.Brcodes.Select(eqn).Distinct());
+                string distinctBrcodes = string.Join(",", rules.TriggerList.Brcodes.Select(t => t.Split('.')[0]).Distinct());
                 EncodeOnFldChged(brcodes, distinctBrcodes, null, false);
             }
         }

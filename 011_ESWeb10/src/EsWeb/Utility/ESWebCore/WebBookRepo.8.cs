@@ -807,7 +807,7 @@ namespace EsWeb.Utility.ESWebCore
                     if (oRule.TriggerList.Brcodes.Count > 0)
                     {
                         encBarcodes += (string.IsNullOrEmpty(encBarcodes) ? "" : ",") + string.Join(",", oRule.TriggerList.Brcodes);
-                        tabEncDepend += (string.IsNullOrEmpty(tabEncDepend) ? "" : ",") + string.Join(",", oRule.TriggerList.Brcodes.Select(BarcodeTabKey).Distinct());
+                        tabEncDepend += (string.IsNullOrEmpty(tabEncDepend) ? "" : ",") + string.Join(",", oRule.TriggerList.Brcodes.Select(t => t.Split('.')[0]).Distinct());
                     }
                 }
 
