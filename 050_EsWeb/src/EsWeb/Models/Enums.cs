@@ -45,4 +45,31 @@ namespace EsWeb.Models
         xlGreaterEqual = 7,
         xlLessEqual = 8
     }
+
+    /// <summary>Excel's marker styles (the values of its XlMarkerStyle), read from a chart's XML.</summary>
+    public enum XlMarkerStyle
+    {
+        xlMarkerStyleAutomatic = -4105,
+        xlMarkerStyleCircle = 8,
+        xlMarkerStyleDash = -4115,
+        xlMarkerStyleDiamond = 2,
+        xlMarkerStyleDot = -4118,
+        xlMarkerStyleNone = -4142,
+        xlMarkerStylePicture = -4147,
+        xlMarkerStylePlus = 9,
+        xlMarkerStyleSquare = 1,
+        xlMarkerStyleStar = 5,
+        xlMarkerStyleTriangle = 3,
+        xlMarkerStyleX = -4168
+    }
+
+    /// <summary>Excel's line styles (the values of its XlLineStyle), read from a chart's XML.</summary>
+    public enum XlLineStyle
+    {
+        xlDash = -4115,
+        xlDashDot = 4,
+        xlDashDotDot = 5,
+        xlDot = -4118,
+        xlSlantDashDot = 13
+    }
 }

@@ -478,7 +478,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 seri[@"PieLineColor"] = System.Drawing.Color.Black.ToArgb().ToString();
             }
-            if (XlAxisGroupType.xlSecondary == (XlAxisGroupType)Util.GetXmlAttrInt(seriesNode, "AxisGroup", 1))
+            if (XlAxisGroup.xlSecondary == (XlAxisGroup)Util.GetXmlAttrInt(seriesNode, "AxisGroup", 1))
             {//第二套Y坐标  
                 seri.YAxisType = AxisType.Secondary;
             }
@@ -995,7 +995,7 @@ namespace EsWeb.Utility.ESWebCore
             switch (axisNode.Attributes["type"].Value.ToLower())
             {
                 case "x":
-                    if (XlAxisGroupType.xlSecondary == (XlAxisGroupType)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
+                    if (XlAxisGroup.xlSecondary == (XlAxisGroup)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
                     {
                         axis = area.AxisX2;
                     }
@@ -1007,7 +1007,7 @@ namespace EsWeb.Utility.ESWebCore
                     iscategory = true;
                     break;
                 case "y":
-                    if (XlAxisGroupType.xlSecondary == (XlAxisGroupType)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
+                    if (XlAxisGroup.xlSecondary == (XlAxisGroup)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
                     {
                         axis = area.AxisY2;
                     }
