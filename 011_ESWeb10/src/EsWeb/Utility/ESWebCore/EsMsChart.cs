@@ -1150,7 +1150,7 @@ namespace EsWeb.Utility.ESWebCore
             //年月时间刻度单位
 
 
-            if (iscategory && Util.GetXmlAttrInt(axisNode, "CategoryType", (int)XlAxisCategoryType.xlCategoryScale) == (int)XlAxisCategoryType.xlTimeScale)
+            if (iscategory && Util.GetXmlAttrInt(axisNode, "CategoryType", (int)XlCategoryType.xlCategoryScale) == (int)XlCategoryType.xlTimeScale)
             {
                 axis.LabelStyle.IntervalType = XlUnitScale2IntervalType(Util.GetXmlAttrInt(axisNode, "BaseUnit", -1), axis.LabelStyle.IntervalType);
                 axis.MajorGrid.IntervalType = XlUnitScale2IntervalType(Util.GetXmlAttrInt(axisNode, "MajorUnitScale", -1), axis.MajorGrid.IntervalType);
