@@ -602,7 +602,7 @@ namespace EsWeb.Utility
                 {
                     if (!rs.eof)
                     {
-                        mainCount = int.Parse(rs.fields[0].value.ToString());
+                        mainCount = int.Parse(rs.fields(0).ToString());
                     }
                 }
                 // An empty main table means there is nothing to build records from, and that
@@ -795,12 +795,12 @@ namespace EsWeb.Utility
                 {
                     type = ESDataTypes.ESNumber;
                 }
-                tempTable.AddField(name, type: type, 
-                    isPK: f.IsPk);
+                tempTable.AddField(name, dataType: type, 
+                    isPk: f.IsPk);
                 sb.Append(name).Append(" ").Append(f.InnerType).Append(",");
 
             }
-            tempTable.AddField("ExcelServerRn", type: ESDataTypes.ESInt);
+            tempTable.AddField("ExcelServerRn", dataType: ESDataTypes.ESInt);
             sb.Append("ExcelServerRn int");
             createSql = string.Format("create table {0} ({1})", SqlHelper.AddSquareBrackets(tabName, dBMSType), sb.ToString());
             return tempTable;
