@@ -153,7 +153,7 @@ namespace EsWeb.Controllers
             //批量插入账户
             var userRepo = new ESUserRepo();
             userRepo.Connect(thisConn.m_stateForEsCore3,global!=0?"ESSystem":"","");
-            var existUserInApp = global != 0 ? userRepo.GetAllUsersInApps() : userRepo.GetList();
+            var existUserInApp = global != 0 ? userRepo.GetAllUsersInApps() : userRepo.GetList("", 0);
             var users = new ESUsers();
             for (int i = 0; i < dt.Rows.Count; i++)
             {

@@ -39,7 +39,7 @@ namespace EsWeb.Models
             ESUsers users = null;
             if (deptId == 0)
             {
-                users = this.m_oRepository.GetList();
+                users = this.m_oRepository.GetList("", 0);
             }
             else
             {
