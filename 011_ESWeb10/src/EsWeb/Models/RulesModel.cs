@@ -52,6 +52,12 @@ namespace EsWeb.Models
         /// 规则类型
         /// </summary>
         public string RtIds;
+
+        /// <summary>The data table (its id, its name or id as the cax rules name it, its design object, its XML).</summary>
+        public int DtId;
+        public string DtNameOrId;
+        public int DgnObjId;
+        public string Xml;
     }
     #endregion
 }
