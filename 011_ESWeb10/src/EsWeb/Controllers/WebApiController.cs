@@ -430,7 +430,7 @@ namespace EsWeb.Controllers
 
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(this.st);
-                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId);
                 if (rtTables == null)
                     return Api(new ResponeBase(rtTableRepo.ErrDescription));
 
@@ -769,7 +769,7 @@ namespace EsWeb.Controllers
                 {
                     ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                     rtTableRepo.Connect(this.st);
-                    ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                    ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId);
                     if (rtTables == null)
                         return Api(new ResponeBase(rtTableRepo.ErrDescription));
                     #region 拼接where语句
@@ -909,7 +909,7 @@ namespace EsWeb.Controllers
 
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(this.st);
-                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId);
                 if (rtTables == null)
                     return Api(new ResponeBase(rtTableRepo.ErrDescription));
 
@@ -1450,7 +1450,7 @@ namespace EsWeb.Controllers
                     #region 预处理，记录图片、附件的个数
                     ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                     rtTableRepo.Connect(this.st);
-                    rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                    rtTables = rtTableRepo.GetAll(tmp.RtId);
                     if (rtTables == null)
                         return Api(new ResponeBase(rtTableRepo.ErrDescription));
 
