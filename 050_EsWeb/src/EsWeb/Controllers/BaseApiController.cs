@@ -4,6 +4,9 @@ namespace EsWeb.Controllers
 {
     public partial class BaseApiController
     {
+        /// <summary>The agent ids that stand for the WeChat official account and mini program (as WxHelper and ObmeNix's base name them).</summary>
+        protected const int cstMpAgentId = 9999999, cstMiniAgentId = 9999998;
+
         /// <summary>
         /// The mobile sites' login (MbLogin, M, the form links and the WeChat/DingTalk/Feishu links): the web login
         /// (_ESWebLogin) at verifyLevel (2: the link has already identified the user), then the session is marked
