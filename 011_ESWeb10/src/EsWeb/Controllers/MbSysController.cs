@@ -135,7 +135,7 @@ namespace EsWeb.Controllers
             // The helper's error info is kept in m_err as well as being echoed when ErrNumber is
             // non-zero.
             helper.CreateMenu(agentId, s_menu);
-            this.m_err = helper.ErrInfo;
+            this.m_err.SetError(helper.ErrInfo);
 
             if (helper.ErrInfo.ErrNumber != 0)
             {
