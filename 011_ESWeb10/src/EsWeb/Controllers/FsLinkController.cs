@@ -224,7 +224,7 @@ namespace EsWeb.Controllers
         {
             string target = "";
 
-            string strCurUrl = Extensions.Url(HttpContext.Request);
+            string strCurUrl = EsWeb.Utility.Extensions.Url(HttpContext.Request);
             if (strCurUrl.Contains(StateManager.WxAppRoot))
             {
                 target = strCurUrl;

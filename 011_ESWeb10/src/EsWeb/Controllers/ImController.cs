@@ -164,7 +164,7 @@ namespace EsWeb.Controllers
                 newMsg.MsgInfo.FromDisp = "aaa";
                 newMsg.MsgInfo.SourceId = "173.1";
                 newMsg.MsgInfo.SourceType = CESEnum_ImQSourceType.none;
-                newMsg.MsgInfo.Body = RS.fieldsText["内容"];
+                newMsg.MsgInfo.Body = RS.get_fieldsText("内容");
                 DealImMsg(newMsg);
 
             }

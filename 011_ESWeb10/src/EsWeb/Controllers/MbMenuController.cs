@@ -806,7 +806,7 @@ namespace EsWeb.Controllers
             string originName = Path.GetFileName(file.FileName);
             string ext = originName.Substring(originName.LastIndexOf('.'));
 
-            string readName = st.loginInfo.workDir + Path.DirectorySeparatorChar + originName.Replace(ext,ESBasic.Helpers.RandomHelper.RandCode(10)) + ext;//workDir目录下生成一个随机的名称。
+            string readName = st.loginInfo.workDir + Path.DirectorySeparatorChar + originName.Replace(ext,RandomHelper.RandCode(10)) + ext;//workDir目录下生成一个随机的名称。
             file.SaveAs(readName);
 
             return Api(new { fileName = file.FileName, ContentType = file.ContentType, readName = Util.MakeRelative(readName) });

@@ -674,6 +674,15 @@ namespace EsWeb.Models
             return "data:image/png;base64," + Convert.ToBase64String(b ?? new byte[0]);
         }
 
+        public static string ToBase64ImgData(Image img)
+        {
+            using (var ms = new MemoryStream())
+            {
+                img.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
+                return ToBase64ImgData(ms.ToArray());
+            }
+        }
+
         /// <summary>Shrinks a picture file (at lower JPEG quality, then smaller) until it is at most maxBytes.</summary>
         public static bool CompressImage(string path, long maxBytes)
         {
