@@ -590,7 +590,7 @@ namespace EsWeb.Controllers
 					{
 						src = "/" + src;
 					}
-					sPath = UrlToServerFilePath(src);
+					sPath = Util.MapPath("~/" + src.TrimStart('/'));
 				}
 
 				if (string.IsNullOrEmpty(sPath))

@@ -113,7 +113,7 @@ namespace EsWeb.Controllers
             }
                  
             blog.Img = !string.IsNullOrWhiteSpace(Img)
-                    ? UrlToServerFilePath(Img)
+                    ? Util.MapPath("~/" + Img.TrimStart('/'))
                     : ""; 
             
             blog.OrdNum = ConvertHelper.ToInt32(Request["OrdNum"]);
