@@ -134,7 +134,7 @@ namespace EsWeb.Controllers
                 {
                     System.IO.File.Delete(fileName);
                 }
-                var ok = ExcelHelper.WriteExcel(dt, fileName);
+                var ok = ExcelHelper.WriteExcel(dt, fileName, null);
                 var result = Api(-1, mRm.GetString("R84011"));
                 if (ok)
                 {

@@ -182,7 +182,7 @@ namespace EsWeb.Controllers
                     return Api(-1, deptRepo.ErrNumber + ":" + deptRepo.ErrDescription);
                 }
                 string fileDir = "";
-                ExcelHelper.WriteExcel(this.ESDeptToDataTable(depts, ref fileDir), zipPath);                
+                ExcelHelper.WriteExcel(this.ESDeptToDataTable(depts, ref fileDir), zipPath, null);                
             }
             else
             {
@@ -341,7 +341,7 @@ namespace EsWeb.Controllers
                     return Api(-1, userRepo.ErrNumber + ":" + userRepo.ErrDescription);
                 }
                 string fileDir = "";
-                ExcelHelper.WriteExcel(this.ESUserToDataTable(list, ref fileDir), zipPath);
+                ExcelHelper.WriteExcel(this.ESUserToDataTable(list, ref fileDir), zipPath, null);
             }
             else
             {

@@ -538,12 +538,12 @@ namespace EsWeb.Models
         }
 
         /// <summary>A size limit such as "500", "500K" or "2M" in bytes (0 for none).</summary>
-        public static long GetFileSizeLimit(string s)
+        public static int GetFileSizeLimit(string s)
         {
             if (string.IsNullOrWhiteSpace(s)) return 0;
             s = s.Trim().ToUpperInvariant();
             long mul = s.EndsWith("M") ? 1024 * 1024 : s.EndsWith("K") ? 1024 : 1;
-            return double.TryParse(s.TrimEnd('M', 'K', 'B'), NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (long)(v * mul) : 0;
+            return double.TryParse(s.TrimEnd('M', 'K', 'B'), NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (int)(v * mul) : 0;
         }
 
         /// <summary>The comparison operator of a condition written as text (=, &gt;, like …) or as its number.</summary>

@@ -278,7 +278,7 @@ namespace EsWeb.Utility.ESWebCore
             int rowOpt;
             string fNameDisp = "";
             bool IsCalcuField, IsLockField, IsUnlockForCommitDataEx;
-            using (CLDBCommon.IESRecordset Rs = showData_getRs(ref t, flds, withmark, true, ref colStart, ref colCount))
+            using (CLDBCommon.IESRecordset Rs = showData_getRs(ref t, flds, withmark, true, ref colStart, ref colCount, ""))
             {
                 if (Rs.eof) return;
                 //返回数据中按竖排模式
