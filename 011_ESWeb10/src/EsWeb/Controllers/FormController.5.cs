@@ -235,7 +235,7 @@ namespace EsWeb.Controllers
         {
             PostWaterMark water = ConvertHelper.ToJsonObj<PostWaterMark>(waterMarkJson);
             ESWaterMarking mWater = new ESWaterMarking();
-            WaterMarking waterDef = mWater.WaterMarking;
+            var waterDef = mWater.WaterMarking;
             waterDef.Type = water.Type;
             waterDef.Word = water.Word;
             waterDef.WordDesc = water.WordDesc;

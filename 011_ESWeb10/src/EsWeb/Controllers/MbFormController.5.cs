@@ -450,7 +450,7 @@ namespace EsWeb.Controllers
 						{
 							using (Graphics g = Graphics.FromImage(bgImage))
 							{
-								WaterMarking w = funcInfo.ESWaterMarking.WaterMarking;
+								var w = funcInfo.ESWaterMarking.WaterMarking;
 								string imgFileName = w.ImagePath;
 								if (w.Type == 1 && !string.IsNullOrEmpty(imgFileName))
 								{

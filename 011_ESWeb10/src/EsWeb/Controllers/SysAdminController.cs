@@ -1440,7 +1440,7 @@ namespace EsWeb.Controllers
 
             // Dist服务器重新启动使用最新配置
             if(needRestart)
-                Task.Factory.StartNew(() => {
+                System.Threading.Tasks.Task.Factory.StartNew(() => {
                     ESSysAdmin.Service.Restart("ES_Sync_Server");
                 });
 
