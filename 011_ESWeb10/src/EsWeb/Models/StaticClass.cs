@@ -503,13 +503,13 @@ namespace EsWeb.Models
             IEnumerable<WxApp> apps;
             if (isMiniPro)
             {
-                apps = from x in m_oWxApps where (x.AppId == appId) select x;
+                apps = from x in m_oWxApps.Values where (x.AppId == appId) select x;
             }
             else
             {
                 // Outside mini-program mode, apps with AgentId 9999999 or 9999998 are left out of
                 // the result.
-                apps = from x in m_oWxApps where (x.AppId == appId && x.AgentId != 9999999 && x.AgentId != 9999998) select x;
+                apps = from x in m_oWxApps.Values where (x.AppId == appId && x.AgentId != 9999999 && x.AgentId != 9999998) select x;
             }
             WxApps state = new WxApps();
             foreach (var x in apps)
@@ -589,7 +589,7 @@ namespace EsWeb.Models
             {
                 return m_oDingApps;
             }
-            var apps = from x in m_oDingApps where (x.AppId == appId) select x;
+            var apps = from x in m_oDingApps.Values where (x.AppId == appId) select x;
             DingApps state = new DingApps();
             foreach (var x in apps)
             {
@@ -648,7 +648,7 @@ namespace EsWeb.Models
             {
                 return m_oFsApps;
             }
-            var apps = from x in m_oFsApps where (x.AppId == appId) select x;
+            var apps = from x in m_oFsApps.Values where (x.AppId == appId) select x;
             FsApps state = new FsApps();
             foreach (var x in apps)
             {
