@@ -57,7 +57,8 @@ namespace EsWeb.Controllers
                 // Query objects also return their query id. The other types return 0.
                 if (o.ObjType == CESEnum_objType.objQry)
                 {
-                    var qryrepo = new ESQryRepo().Connect(st);
+                    var qryrepo = new ESQryRepo();
+                    qryrepo.Connect(st);
                     var qry = qryrepo.GetOneByObjId(id);
                     if (qry == null)
                         EchoError(qryrepo);
@@ -87,7 +88,8 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
             //dics
-            var repoTmp = new cTmpRepo().Connect(st);
+            var repoTmp = new cTmpRepo();
+            repoTmp.Connect(st);
             var dics = repoTmp.GetWebFillable();
             //userrule
             var filters = GetUserFilter();

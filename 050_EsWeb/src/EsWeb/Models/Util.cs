@@ -353,7 +353,7 @@ namespace EsWeb.Models
             return o;
         }
 
-        public static T Clone<T>(T obj)
+        public static T Clone<T>(this T obj)
         {
             return JsonConvert.DeserializeObject<T>(JsonConvert.SerializeObject(obj, _jsonSerializerSettings));
         }
