@@ -205,7 +205,7 @@ namespace EsWeb.Controllers
             var ifMakeWebDic = tmpRepo.GetIfMakeWeb();
 
             //表单
-            foreach (var bo in boCol.Where(b => b.ObjType != CESEnum_objType.objQry || (b.ObjType == CESEnum_objType.objQry && ifMakeWebDic.ContainsKey(b.RtId) && ifMakeWebDic[b.RtId])).ToList())
+            foreach (var bo in boCol.Where(b => b.ObjType != CESEnum_objType.objQry || (b.ObjType == CESEnum_objType.objQry && ifMakeWebDic.Contains(b.RtId))).ToList())
             {
                 // Entries with LinkType 3 never match a form or query. A saved entry applies if it
                 // is shared (LinkUserId 0) or belongs to this user.
