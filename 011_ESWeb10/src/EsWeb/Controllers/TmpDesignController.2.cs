@@ -547,7 +547,7 @@ namespace EsWeb.Controllers
             tp.IndexDesc = HttpUtility.UrlDecode(Request["IndexDescEncode"]);
             // The index spec is always regenerated from the decoded description, so whatever spec
             // was stored before is replaced.
-            tp.IndexSpec = Desc2Spec_(0, rtId, tp.IndexDesc);
+            tp.IndexSpec = Desc2Spec_(0, rtId, tp.IndexDesc, true);
             if (!repo.UpdateProp(ref tp, true, false, true, false))
                 EchoError(repo);
             // No table design id is passed here, so the clear covers the template as a whole.

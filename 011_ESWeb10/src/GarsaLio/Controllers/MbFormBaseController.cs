@@ -307,7 +307,7 @@ namespace EsWeb.Controllers
             }
             foreach (var a in infos)
             {
-                a.ESWaterMarking.WaterMarking.Word = Desc2Spec_(a.LinkType, a.LinkId, a.ESWaterMarking.WaterMarking.Word);
+                a.ESWaterMarking.WaterMarking.Word = Desc2Spec_(a.LinkType, a.LinkId, a.ESWaterMarking.WaterMarking.Word, desc2Spec);
             }
         }
         protected object AddJsConfgOnForm(CESTypeConnState st, bool bNeedDeviceAccess, bool CanSaveTempWi = false, string url = "")
