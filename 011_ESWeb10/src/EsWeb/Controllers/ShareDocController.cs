@@ -24,7 +24,7 @@ namespace EsWeb.Controllers
         {
             string rcId = Request["rcId"];
 
-            if (CheckWbExists(rcId))
+            if (CheckWbExists(rcId, false))
             {
                 return Api(new { ips = false });
             }
