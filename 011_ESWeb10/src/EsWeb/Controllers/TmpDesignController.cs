@@ -286,7 +286,7 @@ namespace EsWeb.Controllers
         {
             // The operation password is checked before anything is removed, and a wrong password
             // returns early.
-            if (!CheckOpPwd(pwd))
+            if (!CheckOpPwd(pwd, s => s.DelTmpNeedPwd))
             {
                 return Api(-1, Util.GetString(mRm, "R84325", "密码不正确。"));
             }
