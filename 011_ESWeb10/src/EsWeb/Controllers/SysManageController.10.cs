@@ -61,7 +61,7 @@ namespace EsWeb.Controllers
         {
             var repo_folder = new NFSFolderRepo();
             repo_folder.Connect(thisConn.m_stateForEsCore3, "", "");
-            var folders = repo_folder.GetAll();
+            var folders = repo_folder.GetAll(null);
             var names = new List<string>();
             string userfolder = repo_folder.GetUserFolder(st.loginInfo.userId);
             if (!string.IsNullOrEmpty(userfolder))
@@ -330,7 +330,7 @@ namespace EsWeb.Controllers
         {
             NFSFolderRepo repo = new NFSFolderRepo();
             repo.Connect(thisConn.m_stateForEsCore3, "", "");
-            cNFSFolders folders = repo.GetAll();
+            cNFSFolders folders = repo.GetAll(null);
             return folders.Count(p => !String.IsNullOrWhiteSpace(p.FolderName)) > 0;
         }
 
