@@ -1593,7 +1593,7 @@ namespace EsWeb.Controllers
             if(!oRepo.Save(oSyncSetting))
                 return Api(-1,oRepo.ErrNumber + ":" + oRepo.ErrDescription);
 
-            oRepo.CreateSyncInfo(oSyncSetting);
+            oRepo.CreateSyncInfo(oSyncSetting, null);
 
             return Api(new{
                        scopes = newScopes
@@ -1634,7 +1634,7 @@ namespace EsWeb.Controllers
             if(!oRepo.Save(oSyncSetting))
                 return Api(-1,oRepo.ErrNumber + ":" + oRepo.ErrDescription);
 
-            oRepo.CreateSyncInfo(oSyncSetting);
+            oRepo.CreateSyncInfo(oSyncSetting, null);
 
             return Api();
         }
@@ -2256,7 +2256,7 @@ namespace EsWeb.Controllers
             ESUsers oUsers = null;
             ESUserRepo oUserRepo = new ESUserRepo();
             oUserRepo.Connect(st, db);
-            oUsers = oUserRepo.GetList(inUserIds: inUserIds, isAllUser: false);
+            oUsers = oUserRepo.GetList("", 0, inUserIds: inUserIds);
             if (oUsers == null)
                 throw new Exception(oUserRepo.ErrDescription);
             if (oUserRepo.ErrNumber != 0)
