@@ -182,6 +182,15 @@ public class CESError
     {
         this.errDescription += errMsg;
     }
+    /// <summary>Takes on the error an operation left and raises it; does nothing when the operation succeeded.</summary>
+    public void CheckExecIsOk(BribeNex.ESBaseObj obj, string location = "") { CheckExecIsOk(obj.ErrInfo, location); }
+    public void CheckExecIsOk(CESError err, string location = "") { if (err != null && err.ErrNumber != 0) CheckExecIsOk(err.ErrNumber, err.ErrDescription); }
+    public void CheckExecIsOk(int errNumber, string errDescription, string location = "")
+    {
+        if (errNumber == 0) return;
+        SetError(errNumber, errDescription);
+        throw new ESCustomedException(errDescription);
+    }
 }
 /// <summary>
 /// 程序内部错误异常，提供多个构造函数。

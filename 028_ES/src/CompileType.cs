@@ -125,6 +125,40 @@ public enum CESEnum_BaseType : int {
     esBaseTypeLink = 7,
     esBaseTypeNText = 8,
     esBaseTypeFpTmp = 11,
+    Attachment = esBaseTypeLink,
+    AutoIncrement = esBaseTypeNum,
+    CNo = esBaseTypeString,
+    Cs_BaseType_Files = esBaseTypeLink,
+    DT8 = esBaseTypeDate,
+    ESDT_Link = esBaseTypeLink,
+    ESDT_Picture = esBaseTypePic,
+    ESDate = esBaseTypeDate,
+    ESP_FILE = esBaseTypeLink,
+    ESP_PICTURE = esBaseTypePic,
+    ES_LINKFILE = esBaseTypeLink,
+    ES_PICTURE = esBaseTypePic,
+    FInt = esBaseTypeNum,
+    FStr = esBaseTypeString,
+    FTime = esBaseTypeDate,
+    FixedLink = esBaseTypeLink,
+    ImageFile = esBaseTypePic,
+    Link = esBaseTypeLink,
+    Pic = esBaseTypePic,
+    PicUrl = esBaseTypePic,
+    RNo = esBaseTypeNum,
+    SNo = esBaseTypeString,
+    btDate = esBaseTypeDate,
+    esBase_Int = esBaseTypeNum,
+    esBase_Pic = esBaseTypePic,
+    esBase_TimeS = esBaseTypeDate,
+    esBase_温度 = esBaseTypeNum,
+    esNumber = esBaseTypeNum,
+    esbDate = esBaseTypeDate,
+    esbNumber = esBaseTypeNum,
+    esbReference = esBaseTypeLink,
+    esbReformulate = esBaseTypeString,
+    esbText = esBaseTypeString,
+    esbYes = esBaseTypeNum,
     // The spellings of MiviBex.BLL.
     BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
 }
@@ -331,6 +365,12 @@ public enum CESEnum_ErrType : int {
     ParameterError = ProgramErr,
     DataErr = DBErr,
     DBUKError = DBErr,
+    // ObmeNix's spellings.
+    Db = DBErr, DB = DBErr, err_code_exp = ProgramErr, err_code_json = ProgramErr, Exception = ProgramErr, System = ProgramErr,
+    erDps_Sys = ProgramErr, APIThrow = ProgramErr, ObjScope = ProgramErr, THIRD_PARTY = WxInterface, WxServer = WxInterface,
+    CES = ESWebCore, eAPP = ESWebCore, CESBrain = ESWebCore, stage = UserError, other = Customed, sort = Customed,
+    Message = Customed, NORMAL = Customed, General = Customed, Custom = Customed, Common = Customed, NoError = Customed,
+    ERRTYPE_NOT_SET = Undefined,
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.
@@ -345,6 +385,10 @@ public enum CESEnum_ExportFileType : int {
     WordOrExcelOnly = 0,
     PdfOnly = 1,
     All = 2,
+    Excel = WordOrExcelOnly,
+    PDF = PdfOnly,
+    PDFAndWord = All,
+    Word = WordOrExcelOnly,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
@@ -421,6 +465,7 @@ public enum CESEnum_IMmsgOp : int {
 public enum CESEnum_IMmsgType : int {
     msgGeneral = 0,
     msgEsop = 1,
+    chatWithCase = msgGeneral,
 }
 public enum CESEnum_IdPartType : int {
     FixText = 1,
@@ -541,6 +586,15 @@ public enum CESEnum_KeyName : int {
     esByWxUserId = 7,
     esByWxMiniOpenId = 8,
     esByFsUserId = 9,
+    ES_KEYNAME_NAME = esbyname,
+    ID = esById,
+    KN_Id = esById,
+    KeyId = esById,
+    LoginName = esbylogin,
+    RtId = esByRt,
+    RtName = esByRt,
+    keyLogName = esbylogin,
+    knId = esById,
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -550,6 +604,7 @@ public enum CESEnum_ListGrpType : int {
     GrpNone = 0,
     GrpSelf = 1,
     GrpOther = 2,
+    Cs_ListGrp_Tree = GrpSelf,
 }
 public enum CESEnum_LocType : int {
     other = 0,
@@ -561,6 +616,9 @@ public enum CESEnum_LogType : int {
     UserOperation = 1,
     ErrorOccur = 2,
     Backup = 3,
+    ExportReportPageAction = UserOperation,
+    Login = UserOperation,
+    Operation = UserOperation,
     insertRecord = UserOperation, // MiviBex.Web's spelling
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
@@ -619,6 +677,7 @@ public enum CESEnum_LoginType : int {
 public enum CESEnum_MbFirstPage : int {
     Work = 0,
     Todo = 1,
+    WORKITEM = Todo, // ObmeNix's spelling: the work items to do
 }
 public enum CESEnum_MenuStyle : int {
     standard = 0,
@@ -629,6 +688,10 @@ public enum CESEnum_MgrType : int {
     none = 1,
     specificRD = 2,
     specificUser = 3,
+    ROLE_MGR_TYPE_NOSUPER = none,
+    ROLE_MGR_TYPE_SUPER = InheritFromRole,
+    ROLE_MGR_TYPE_THISROLE = specificRD,
+    ROLE_MGR_TYPE_USER = specificUser,
 }
 public enum CESEnum_ModemType : int {
     isGSM = 0,
@@ -659,6 +722,9 @@ public enum CESEnum_OrdType : int {
     eOrderByNone = 0,
     eOrderByAsc = 1,
     eOrderByDesc = 2,
+    Cs_Ord_Asc = eOrderByAsc,
+    None = eOrderByNone,
+    Ord_Modify_Down = eOrderByDesc,
 }
 public enum CESEnum_OuterLinkPara : int {
     loginName = 1,
@@ -709,11 +775,16 @@ public enum CESEnum_ScopeOfFpMatch : int {
     kUsersCanLoginWithFp = 1,
     kUsersThisWiTodo = 2,
     kUsersInFldScope = 3,
+    Fp_Match_Of_Flow_Users = kUsersThisWiTodo,
+    Fp_Match_Of_Same_Line_With_Other_Table = kUsersInFldScope,
+    don_t_Match_fingerprint = kUserOnThisSession,
 }
 public enum CESEnum_ShowDoneWi : int {
     all = 0,
     none = 1,
     timescope = 2,
+    No = none,
+    NoneDoneWi = none,
 }
 public enum CESEnum_SmState : int {
     smAll = 0,
@@ -993,6 +1064,7 @@ public enum CESEnum_SysId : int {
     SysIdFsApp = 95,
     SysIdWebApiSetting = 96,
     SysIdOAuthToken = 97,
+    NULL = none,
     // The spellings of MiviBex.BLL.
     ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
 }
@@ -1013,6 +1085,85 @@ public enum CESEnum_TabStyle : int {
     byRow = 2,
     byCol = 3,
     cross = 4,
+    Column = byCol,
+    CresTabStyle_Anywhere = unknown,
+    CresTabStyle_Bottom_NoName = byRow,
+    CresTabStyle_Right = byCol,
+    CresTabStyle_Top = simple,
+    CrossTab = cross,
+    DetailH = byCol,
+    DetailV = byRow,
+    ES_COL = byCol,
+    ES_ROW = byRow,
+    Estdsht = simple,
+    EstfieldHorizontal = byRow,
+    EstfieldVertical = byCol,
+    HFixed_Table_Single_Row = simple,
+    Horizontal = byCol,
+    HeadFld = simple,
+    HeadModify = simple,
+    HeadRecord = simple,
+    LINEAR = byRow,
+    LVBase_Table = byRow,
+    List = byRow,
+    Matrix = cross,
+    Mul = byRow,
+    NotSet = unknown,
+    Rangle = simple,
+    RowPropInclude = byRow,
+    ShowInDataDef = simple,
+    ShowInMultiPageNode = simple,
+    SingleModify = simple,
+    Tab_Horiz = byCol,
+    TrnHor = byCol,
+    TrnVer = byRow,
+    Vertical = byRow,
+    VFixed_Table_Single_Column = simple,
+    V_表格索引引用 = unknown,
+    colList = byCol,
+    dynamic = byRow,
+    eTsCross = cross,
+    eTsList = byRow,
+    eTsXLImport = byRow,
+    eTsXLTempl = simple,
+    esColList = byCol,
+    esFixed = simple,
+    esRowList = byRow,
+    esStyle_向下扩展 = byRow,
+    esStyle_向右扩展 = byCol,
+    esStyle_横竖展开 = cross,
+    esTStyMulti = byRow,
+    esTStyNormal = simple,
+    esTbSvInRow = byRow,
+    general_tab = simple,
+    group_tab = cross,
+    hand = simple,
+    none = unknown,
+    nv0sTypeHor = byCol,
+    nv0sTypeMatrix = cross,
+    nv0sTypeVer = byRow,
+    rowList = byRow,
+    row_tab = byRow,
+    sglR = simple,
+    single = simple,
+    styleCross = cross,
+    styleEntry = byRow,
+    styleMatchBody = simple,
+    sumCol = byCol,
+    sumRow = byRow,
+    tab_Column = byCol,
+    tab_Cross = cross,
+    tab_Row = byRow,
+    text = simple,
+    tsColList = byCol,
+    tsFree = simple,
+    tsRowList = byRow,
+    xTab = cross,
+    Tab_Free = simple,
+    Tab_Virtical = byRow,
+    ESSHEET_BIGHEAD1_UP = simple,
+    ESSHEET_BIGHEAD2_ONE = simple,
+    ESSHEET_BIG_HEAD_DEFINED = simple,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
@@ -1024,6 +1175,11 @@ public enum CESEnum_TimeFmt : int {
     pureDate = 1,
     pureTime = 2,
     DateTime = 3,
+    esDefault = DateOrTime,
+    esTimeFmt_HHmmss = pureTime,
+    onlyDate = pureDate,
+    onlyTime = pureTime,
+    tfDefault = DateOrTime,
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_TimeUnit : int {
@@ -1089,4 +1245,5 @@ public enum CESEnum_TreeStyle : int {
     multiflds = 0,
     keylens = 1,
     selfprop = 2,
+    DefaultStyle = multiflds,
 }

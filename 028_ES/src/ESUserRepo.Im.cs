@@ -10,27 +10,72 @@ using ESCore3;
 public partial class ESUserRepo : BOSet
 {
     /// <summary>
-    /// Users filtered as the callers ask: by role (roleName), type (uType, -1 for any), departments (deptIds),
-    /// the listed ids (inUserIds), valid accounts only (AccState 0) and manager (mgrId, 0 for any).
+    /// Users filtered as the callers ask: by role (roleName, roleId), type (uType, -1 for any), departments (deptIds,
+    /// with their sub-departments by ES_Dept.Path when withSubDept), the listed ids (inUserIds), valid accounts
+    /// only (AccState 0) and manager (mgrId, 0 for any); keyed by login, null on an error.
     /// </summary>
     public ESUsers GetList(string roleName, int roleId, int uType = -1, string deptIds = "", bool withSubDept = false,
         string inUserIds = "", bool validOnly = false, int mgrId = 0, bool withRightInfo = false, bool withRecent = true,
         bool withChargeDept = false)
     {
-        if (!string.IsNullOrEmpty(roleName)) return GetList(roleName);
-        ESUsers us = new ESUsers();
-        MainTable.ClearValuesAndFilter();
-        if (uType >= 0) MainTable.SetFilter("UType", uType);
-        if (!string.IsNullOrEmpty(deptIds)) MainTable.SetFilterIn("DeptId", deptIds);
-        if (!string.IsNullOrEmpty(inUserIds)) MainTable.SetFilterIn("UserId", inUserIds);
-        if (validOnly) MainTable.SetFilter("AccState", 0);
-        if (!MainTable.GetList(false, "")) ThrowError(MainTable.ErrInfo);
-        for (int i = 0; i < MainTable.RecordNum; i++)
+        string sql = "select u.UserId from ES_User u where 1 = 1";
+        cESParams ps = new cESParams();
+        int n = 0;
+        if (!string.IsNullOrEmpty(roleName))
         {
-            ESUser u = getBoClone(i);
-            if (!us.ContainsKey(u.Login)) us.Add(u.Login, u, u.Id);
+            sql += " and u.UserId in (select UserId from ES_v_UserRole where RoleName = ?)";
+            ps.SetText(n++, "RoleName", roleName);
         }
-        return us;
+        if (roleId > 0)
+        {
+            sql += " and u.UserId in (select UserId from ES_UserRole where RoleId = ?)";
+            ps.SetInt(n++, "RoleId", roleId);
+        }
+        if (uType >= 0)
+        {
+            sql += " and u.UType = ?";
+            ps.SetInt(n++, "UType", uType);
+        }
+        if (!string.IsNullOrEmpty(deptIds))
+        {
+            string ids = IdList(deptIds);
+            sql += withSubDept
+                ? " and u.DeptId in (select s.DeptId from ES_Dept s, ES_Dept p where p.DeptId in (" + ids + ") and (s.DeptId = p.DeptId or s.Path like p.Path || '%'))"
+                : " and u.DeptId in (" + ids + ")";
+        }
+        if (!string.IsNullOrEmpty(inUserIds)) sql += " and u.UserId in (" + IdList(inUserIds) + ")";
+        if (validOnly)
+        {
+            sql += " and coalesce(u.AccState, 0) = ?";
+            ps.SetInt(n++, "AccState", (int)CommonLib.CESEnum_UserState.normal);
+        }
+        if (mgrId > 0)
+        {
+            sql += " and u.UserId in (select UserId from ES_UserMgr where MgrId = ?)";
+            ps.SetInt(n++, "MgrId", mgrId);
+        }
+        IESRecordset rs = null;
+        try
+        {
+            rs = m_oDba.ExecQuery(sql, ps);
+            System.Collections.Generic.HashSet<int> found = new System.Collections.Generic.HashSet<int>();
+            for (; !rs.eof; rs.MoveNext()) found.Add(rs.get_fieldsInt(0, 0));
+            ESUsers all = GetAll();
+            if (all == null) return null;
+            ESUsers us = new ESUsers();
+            foreach (ESUser u in all)
+                if (found.Contains(u.Id) && !us.ContainsKey(u.Login)) us.Add(u.Login, u, u.Id);
+            return us;
+        }
+        catch (Exception e)
+        {
+            SetErr("Error in ESUserRepo.GetList: " + e.Message);
+            return null;
+        }
+        finally
+        {
+            if (rs != null) rs.Dispose();
+        }
     }
 
     /// <summary>The contacts of userId, those of group grpName only when it is given.</summary>

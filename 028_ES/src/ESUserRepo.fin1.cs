@@ -23,4 +23,21 @@ public partial class ESUserRepo : BOSet
         }
         return us;
     }
+    /// <summary>The users of the departments deptIds, with their sub-departments when withSubDept.</summary>
+    public ESUsers GetAllInDepts(string deptIds, bool withSubDept)
+    {
+        return GetList("", 0, -1, deptIds, withSubDept);
+    }
+
+    /// <summary>A comma list of ids as integers, so that it can stand in the SQL.</summary>
+    private static string IdList(string ids)
+    {
+        System.Collections.Generic.List<string> l = new System.Collections.Generic.List<string>();
+        foreach (string x in ids.Split(','))
+        {
+            int v;
+            if (int.TryParse(x.Trim(), out v)) l.Add(v.ToString());
+        }
+        return l.Count == 0 ? "-1" : string.Join(",", l);
+    }
 }

@@ -497,6 +497,15 @@ public class cACMgr: BaseDBOperator
         return rtTables;
     }
 
+    /// <summary>The web site's form: the export, print, save-local and delete-detail rights.</summary>
+    public bool UserTmpAcl(int userId, string rtId, ref bool export, ref bool print, ref bool saveLocal, ref bool deleteDetail)
+    {
+        cUserTmpAcl acl = null;
+        if (!UserTmpAcl(userId, rtId, ref acl)) return false;
+        export = acl.export; print = acl.print; saveLocal = acl.saveLocal; deleteDetail = acl.deleteDetail;
+        return true;
+    }
+
     public bool UserTmpAcl(int userId, string rtId, ref cUserTmpAcl userTmpAcl)
     {
         userTmpAcl = new cUserTmpAcl();

@@ -110,10 +110,11 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>The case's state; a case that is not there throws.</summary>
-    public void CheckState(string rcId, ref cRepCase rc)
+    public bool CheckState(string rcId, ref cRepCase rc)
     {
         rc = GetOne(rcId);
         if (rc == null) ThrowError(ErrInfo);
+        return true;
     }
 
     /// <summary>
@@ -141,6 +142,54 @@ public class cRepCaseRepo : BOSet
     {
         bool lockedDelete = false;
         CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref lockedDelete, ref state);
+    }
+
+    /// <summary>The web site's forms: whether the case exists (the error is set when it can't be read).</summary>
+    public bool CheckState(string rcId)
+    {
+        string rtId = "", wiId = "", openByName = "", desc = "";
+        bool openedByOther = false, exists = false, locked = false;
+        return CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked) && exists;
+    }
+
+    public bool CheckState(string rcId, ref string rtId, ref string wiId, ref bool openedByOther, ref string openByName, ref string desc,
+        ref bool exists, ref bool locked)
+    {
+        int state = 0;
+        ClearErr();
+        CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref state);
+        return ErrNumber == 0;
+    }
+
+    /// <summary>
+    /// Locks or unlocks a case (ES_RepCase.LockState, LockDeleteState): a value of -1 turns the current state
+    /// over (locked to unlocked and back), any other value is set as given.
+    /// </summary>
+    public bool OpenLock(string rcId, int lockState, int lockDeleteState)
+    {
+        string sql = "update ES_RepCase set LockState = case when ? = -1 then 1 - coalesce(LockState, 0) else ? end, "
+            + "LockDeleteState = case when ? = -1 then 1 - coalesce(LockDeleteState, 0) else ? end where RcId = ?";
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "LockState", lockState);
+        ps.SetInt(1, "LockState2", lockState);
+        ps.SetInt(2, "LockDeleteState", lockDeleteState);
+        ps.SetInt(3, "LockDeleteState2", lockDeleteState);
+        ps.SetText(4, "RcId", rcId);
+        if (m_oDba.ExecSql(ref sql, ps)) return true;
+        SetErr(m_oDba.errDescription);
+        return false;
+    }
+
+    /// <summary>Records now as the time the case was printed.</summary>
+    public bool setPrintTime(string rcId)
+    {
+        string sql = "update ES_RepCase set PrintTime = ? where RcId = ?";
+        cESParams ps = new cESParams();
+        ps.SetDate(0, "PrintTime", DateTime.Now);
+        ps.SetText(1, "RcId", rcId);
+        if (m_oDba.ExecSql(ref sql, ps)) return true;
+        SetErr(m_oDba.errDescription);
+        return false;
     }
 
     /// <summary>Adds a new case, filled now by the given user (by its Filler when none is given).</summary>
@@ -340,7 +389,7 @@ public class cRepCaseRepo : BOSet
         return r;
     }
 
-    /// <summary>Case id (Nos) and description (CaseName) of each case a comma list of case links names.</summary>
+    /// <summary>Case id (Nos, and LinkNo as the web lists read it) and description (CaseName, and display) of each case a comma list of case links names.</summary>
     public IESRecordset GetCaseLinkByLinkNos(string linkNos)
     {
         cESParams pars = new cESParams();
@@ -351,6 +400,6 @@ public class cRepCaseRepo : BOSet
             marks.Add("?");
         }
         if (marks.Count == 0) marks.Add("null");
-        return m_oDba.ExecQuery("select RcId as Nos, RcDesc as CaseName from ES_RepCase where RcId in (" + string.Join(",", marks) + ")", pars);
+        return m_oDba.ExecQuery("select RcId as Nos, RcDesc as CaseName, RcId as LinkNo, RcDesc as display from ES_RepCase where RcId in (" + string.Join(",", marks) + ")", pars);
     }
 }

@@ -11,13 +11,13 @@ namespace CoESDBWrapperLib_x64
         bool RegVerLogin(string serverIniInfo, string db, string clnVersion, out string serverVersion);
         string ESAddSession(string sessionInfo);
         bool D6D7BD26(out int year, out int month, out int day);
+        bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture);
+        bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh);
+        bool A1F34FD();
         bool A1F34FD4(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal,
             int isWeb, string sesId, string clnVersion, out int feature, out int un, out int licType);
         bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
             int isLocal, int isWeb, string language);
-        bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture);
-        bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh);
-        bool A1F34FD();
     }
 
     public class cESDBWrapperRegClass : cESDBWrapperReg
@@ -69,6 +69,13 @@ namespace CoESDBWrapperLib_x64
             return false;
         }
 
+        /// <summary>The licence check before a new application database is initialised: refuses.</summary>
+        public bool A1F34FD()
+        {
+            Refuse();
+            return false;
+        }
+
         /// <summary>The edition of the database (its features, licensed users and licence type): refuses.</summary>
         public bool A1F34FD4(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal,
             int isWeb, string sesId, string clnVersion, out int feature, out int un, out int licType)
@@ -83,13 +90,6 @@ namespace CoESDBWrapperLib_x64
         /// <summary>A bare connect through the wrapper, for its error text: refuses.</summary>
         public bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
             int isLocal, int isWeb, string language)
-        {
-            Refuse();
-            return false;
-        }
-
-        /// <summary>The licence check before a new application database is initialised: refuses.</summary>
-        public bool A1F34FD()
         {
             Refuse();
             return false;

@@ -1,9 +1,10 @@
 // Stand-in for the Windows service controller (System.ServiceProcess), which can't reach a Windows
-// service here: the members NfsSvrConfig and GalteNia's modService call, the database tools'
-// modService (is a service installed?) and EsWeb's Service (ESSysAdmin: stop one). Each named service keeps its status for the process; Start
+// service here: the members NfsSvrConfig and GalteNia's modService call, and the database tools'
+// modService (is a service installed?). Each named service keeps its status for the process; Start
 // and Stop take effect at once. A service that was never started or stopped here is installed when
 // the service database names it, as on Windows: a key of its name under
 // HKLM\SYSTEM\CurrentControlSet\Services (Mono's registry); any other makes Status throw.
+// EsWeb's Service (ESSysAdmin) finds and stops one too.
 using System;
 using System.Collections.Generic;
 

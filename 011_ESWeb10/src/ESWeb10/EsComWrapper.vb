@@ -4,7 +4,7 @@ Imports CLDBCOMMON
 
 
 Namespace ESWeb10
-Public Class EsComWrapper
+Partial Public Class EsComWrapper
   Implements IDisposable
   Private m_comObj As Object
   Private m_disposedValue As Boolean = False        ' To detect redundant calls

@@ -7,7 +7,7 @@ Namespace ESWeb10
     ''' 用于实现模拟ES的通过IM的消息的传递
     ''' </summary>
     ''' <remarks></remarks>
-    Public Class ImMsg
+    Partial Public Class ImMsg
         Public tag As String
         Public msgType As CESEnum_IMmsgType
         Enum CESEnum_IMmsgType

@@ -1,5 +1,5 @@
 Namespace ESWeb10
-    Public Class TreeViewEx
+    Partial Public Class TreeViewEx
         Inherits System.Web.UI.WebControls.TreeView
         Protected Overrides Function CreateNode() As System.Web.UI.WebControls.TreeNode
             ' The tree calls this for nodes it builds itself, such as during data binding.
@@ -7,7 +7,7 @@ Namespace ESWeb10
         End Function
 
     End Class
-    Public Class TreeNodeEx
+    Partial Public Class TreeNodeEx
         Inherits System.Web.UI.WebControls.TreeNode
 
 

@@ -15,7 +15,7 @@ Namespace ESWeb10
     '该功能仅实现对COM组件进行简单包装，尚待进一步要求观察
     '</bug>    
     '</summary>
-    Public Class EsComWrapper
+    Partial Public Class EsComWrapper
         Implements IDisposable
 #Region "私有变量"
         Private m_obj As Object
@@ -26,24 +26,30 @@ Namespace ESWeb10
         ''' The wrapper keeps the object passed in until Dispose hands it to
         ''' PubWeb.ReleaseComObject.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByRef comObj As Object)
             m_obj = comObj
         End Sub
+#End If
 
         ''' <summary>
         ''' The flag limits release to one time; later calls only set it again.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
             If Not Me.disposed AndAlso m_obj IsNot Nothing Then
                 ESWeb10.PubWeb.ReleaseComObject(m_obj)
             End If
             Me.disposed = True
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
             Dispose(True)
             GC.SuppressFinalize(Me)
         End Sub
+#End If
 
     End Class
 End Namespace

@@ -6,18 +6,13 @@ using System.Web;
 using System.Web.Mvc;
 using System.Web.Routing;
 
-using Com.Mellatro.Utils; // PMsg, SysLogger, dq, CLEnvInfo, JsonHelper
-using Com.Mellatro.DBClass; //A_DicTabList
 using ESWeb10; // CESTypeConnState
 using ESCore3; //CEicTable
 using Newtonsoft.Json;
 using ICSharpCode.SharpZipLib.Zip;
 
-using EIC;
-using ESEanLib;
 using CLDBCommon;
 using ObmeNix.Models;
-using ESWebCore12;
 using System.Data.SqlClient;
 
 
@@ -25,6 +20,10 @@ namespace ObmeNix.Controllers
 {
     public class QryController : _BaseController
     {
+        // The session keys of the login's connection (where EsWebCore.AfterLogin keeps it) and of the open query.
+        private const string CURRENT_CONN = ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State;
+        private const string CURRENT_DS = "CURRENT_DS";
+
         public QryController() : base(false)
         {
         }

@@ -24,17 +24,27 @@ Partial Public Class BaseBook
     Private Const cstHeaderHeight = "22px" '表头行高
 
     Private m_err As ErrInfo
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private thisBook As BookProp
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private thisConn As connInfo
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moFormat As ESFormat
+#End If
     Public moIfFormat As ESFormat
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As New ArrayList
+#End If
     Public moTpRoot As XmlElement
     Public moTpRootOld As XmlElement
     Public moBkRoot As XmlElement
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTsNode As XmlElement
+#End If
     Public moFsRoot As XmlElement
     Public moCsRoot As XmlElement
     Public moChartsRoot As XmlElement
@@ -46,15 +56,21 @@ Partial Public Class BaseBook
     Public moIfStsRoot As XmlElement
     Public moDvsAllRoot As XmlElement
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moOptions As XmlElement '[8395]加 以满足打印等配置选项的需要
+#End If
 
     Public moLockAreaRoot As XmlElement
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
+#End If
 
     Public moRulesInputsRoot As XmlElement '规则输入参数的子Xml.格式：<para pId="1" v="Avalue" />,v的属性可以是Variant、Array、Array2，现在暂时不反序列化，而是保存成字符串。从ESF取到的字符串原样发送给juice,然后Juice保存到ESB Xml中
 
     Public mhFormulaCells As New Dictionary(Of String, Integer)   '保存本次需要计算的单元格个数
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhResult As Hashtable    '保存需要从ESB返回到ESF的单元格的计算结果
+#End If
 
     Public moCalculator As ESCalculator
 
@@ -72,9 +88,15 @@ Partial Public Class BaseBook
     Public m_sFldsHasAuth As String '认证结果
 
     Private mhAutoPostbackCells As New Dictionary(Of String, Integer)
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oESTabs As ESRtTables
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oTabs As xlTables
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oSignRcs As ESSignRcInfos
+#End If
     Private m_oFillProp As CESType_FillProp
 
     Public Sub New(ByRef conn As connInfo, ByRef bookData As BookData, Optional ByVal pCacheCellsChanged As Boolean = False, Optional ByVal pushResult As IPushResult = Nothing, Optional noFormatConditions As Boolean = False)
@@ -428,8 +450,12 @@ Partial Public Class BaseBook
 #End Region
     Private m_oRuleQrys As cRuleQrys
     Private m_oRuleInsDetails As cRuleInsDetails
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oDba As IDBAccessor
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private m_oPushResult As IPushResult
+#End If
 
 #Region "序列化成moArrV"
     Private Function MakeArrv(Optional ByVal ChangedFlds As String = "") As ArrayList

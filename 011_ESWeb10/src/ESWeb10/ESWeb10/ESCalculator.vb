@@ -8,7 +8,7 @@ Namespace ESWeb10.ESWeb10
     ''' and the cell grid moArrV. Calls write into moArrV and reuse one Calculator, and
     ''' calFormatConditions can add r2/c2 to template nodes, so an instance holds per-request state.
     ''' </summary>
-    Public Class ESCalculator
+    Partial Public Class ESCalculator
         Private moFormat As ESFormat
         Private moIfFormat As ESFormat
         ''' <summary>

@@ -2,7 +2,7 @@ Option Explicit On
 Imports System.Text
 
 Namespace ESWeb10.ESWeb10
-Public Class ESDebug
+Partial Public Class ESDebug
   Public msMsg As String
   Public m_sb As StringBuilder = New StringBuilder
 

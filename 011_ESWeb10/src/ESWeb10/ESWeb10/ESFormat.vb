@@ -11,13 +11,13 @@ Namespace ESWeb10.ESWeb10
 ''' 管理单元格格式，对单元格的取值进行格式化处理
 ''' </summary>
 ''' -----------------------------------------------------------------------------
-Public Class ESFormat
+Partial Public Class ESFormat
     Private m_hFormat As New Hashtable
 
     ''' <summary>
     ''' 构造式，缓存所有样式的格式串
     ''' </summary>
-    Public Sub New(ByVal stsRoot As Xml.XmlElement)
+    Public Sub New(ByVal stsRoot As System.Xml.XmlElement)
         m_hFormat.Clear()
         If stsRoot Is Nothing = False Then
             Dim i As Integer

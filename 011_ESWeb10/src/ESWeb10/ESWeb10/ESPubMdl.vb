@@ -44,11 +44,11 @@ Namespace ESWeb10.ESWeb10
             clone.setRng(r1, c1, r2, c2, sheetIdx)
         End Function
     End Class
-    Public Class xlField
+    Partial Public Class xlField
         Public fldId As Integer
         Public FldName As String
         Public LocalName As String
-        Public BaseType As nsESCalCln3Lib.CESEnum_BaseType
+        Public BaseType As CESEnum_BaseType
         Public TimeFmt As String
         Public LocType As String
         Public sheetId As Integer
@@ -72,7 +72,7 @@ Namespace ESWeb10.ESWeb10
         Public stdObject As Object
         Public TreeSeparateFill As Boolean
         Public StdId As String
-        Public StdType As ES.CESEnum_StdType
+        Public StdType As CESEnum_StdType
         Public StdFilter As String
         Public StdFilterSpec As String
         Public StdMia As Integer
@@ -111,7 +111,7 @@ Namespace ESWeb10.ESWeb10
         Public RtnTypeOnFpMatched As CESEnum_RtnTypeOnFpMatched
         Public RtnOnFpMatched As String
         Public RtnOnFpMatchFail As String
-        Public ScopeOfFpMatch As ES.CESEnum_ScopeOfFpMatch
+        Public ScopeOfFpMatch As CESEnum_ScopeOfFpMatch
         Public RtfIdForFpMatch As Integer
         Public FldMeanForFpMatch As CESEnum_FldMeanForFpMatch
         Public TriggerAutoId As String
@@ -121,7 +121,7 @@ Namespace ESWeb10.ESWeb10
             MakeLocalName = "F" & rtfId
         End Function
     End Class
-    Public Class xlTable
+    Partial Public Class xlTable
         Private m_lTabId As Integer
         Public TabName As String
         Private m_sLocalName As String
@@ -206,7 +206,7 @@ Namespace ESWeb10.ESWeb10
             MakeLocalName = "T" & rttId
         End Function
     End Class
-    Public Class xlTables
+    Partial Public Class xlTables
         Private m_set As New Collection
         Public Function Count() As Integer
             Count = m_set.Count
@@ -304,7 +304,7 @@ L0:
                                 isFldMerge = If(fld.rng.c1 <= ROrC And fld.rng.c2 >= ROrC, True, False)
                             End If
                             If isFldMerge Then
-                                PubWeb.f_appItemToList(fld.LocalName, GetIsMergeFldsOnRC, ",", True)
+                                pubfunc.f_appItemToList(fld.LocalName, GetIsMergeFldsOnRC, ",", True)
                             End If
                         End If
                     Next
@@ -312,7 +312,7 @@ L0:
             Next
         End Function
     End Class
-    Public Class EsPubFunc
+    Partial Public Class EsPubFunc
 
         ''' <summary>
         ''' Converts a spreadsheet serial day number to "yyyy-MM-dd h:m:s" text; non-numeric or
@@ -321,7 +321,7 @@ L0:
         ''' </summary>
         Public Shared Function F_NumToDate(ByVal x As Object,
                                            Optional ByVal fmt As Integer = 0,
-                                           Optional ByVal timeFmt As ES.CESEnum_TimeFmt = 0) As String
+                                           Optional ByVal timeFmt As CESEnum_TimeFmt = 0) As String
             Dim sReturn As String
             If Not IsNumeric(x) Then F_NumToDate = "" : Exit Function
             If x < 0 Then F_NumToDate = "" : Exit Function
@@ -365,8 +365,8 @@ L0:
             sReturn = CStr(lHour) & ":" & CStr(lMinutes) & ":" & CStr(lSeconds1)
             ' These overrides run last, so onlyDate always prints 0:0:0 and onlyTime always uses
             ' 1899-12-30, even after a day roll-over.
-            If timeFmt = ES.CESEnum_TimeFmt.onlyDate Then sReturn = "0:0:0"
-            If timeFmt = ES.CESEnum_TimeFmt.onlyTime Then lDate = "1899-12-30"
+            If timeFmt = CESEnum_TimeFmt.onlyDate Then sReturn = "0:0:0"
+            If timeFmt = CESEnum_TimeFmt.onlyTime Then lDate = "1899-12-30"
             F_NumToDate = lDate & " " & sReturn
         End Function
 

@@ -83,18 +83,18 @@ Public Class ESVbPub
         thisconn.m_stateForEsCore3 = state
     End Sub
     Public Shared Sub logout(ByRef page As ESBasePage)
-        ESWeb10.inc.EsWebCore.logout(page.Session)
+        EsWebCore.logout(page.Session)
         page.thisConn = Nothing
     End Sub
     Public Shared Sub checkInBook(ByRef thisConn As connInfo, ByRef thisBook As BookProp, Optional ByVal removeBookFromSession As Boolean = True)
-        ESWeb10.inc.EsWebCore.checkInBook(thisConn, thisBook, removeBookFromSession)
+        EsWebCore.checkInBook(thisConn, thisBook, removeBookFromSession)
     End Sub
     Public Shared Sub AfterLoginOnUI(ByRef thisConn As connInfo, ByVal addLog As Boolean, ByRef page As System.Web.UI.Page, Optional ByVal path As String = "")
-        ESWeb10.inc.EsWebCore.AfterLogin(thisConn, addLog, page.Session, path, True)
+        EsWebCore.AfterLogin(thisConn, addLog, page.Session, path, True)
         publicCls.ReturnStr(thisConn, page) '处理退单的问题
     End Sub
     Public Shared Function GetAgentUsers(ByRef thisConn As connInfo) As String
-        Dim objESAgentSetRepo As New CLDBCalReposityWeb.CLDB_Cal.ESAgentSetRepo
+        Dim objESAgentSetRepo As New ESAgentSetRepo
         objESAgentSetRepo.Connect(thisConn.m_stateForEsCore3, "", "")
         ' The string stays empty when GetClients sets nothing.
         Dim retStr As String = ""
@@ -112,7 +112,7 @@ Public Class ESVbPub
             Return True
         End If
 
-        Dim m1 As New CLDB_Cal.cESM
+        Dim m1 As New cESM
         m1.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         If Not m1.GetBenchTmpTable(tabs, rtId, thisConn.m_stateForEsCore3.loginInfo.userId, tId) Then
             ' Subtracting vbObjectError turns the error back into the component's own number.
@@ -148,7 +148,7 @@ Public Class ESVbPub
             fieldsNode = xmlDoc.DocumentElement
         End If
 
-        fieldNode = CType(fieldsNode.SelectSingleNode("field[@name='" & sType & "']"), Xml.XmlElement)
+        fieldNode = CType(fieldsNode.SelectSingleNode("field[@name='" & sType & "']"), System.Xml.XmlElement)
         If fieldNode Is Nothing Then
             xmlDoc.LoadXml(SetDefaultCol(res.ResourceManager, sType, True))
             fieldNode = xmlDoc.DocumentElement

@@ -14,7 +14,7 @@ Namespace ESWeb10.ESWeb10
     ''' Shared helpers for login, logout, book check-in and check-out, and batch work-item actions
     ''' on the session connection.
     ''' </summary>
-    Public Class EsWebCore
+    Partial Public Class EsWebCore
         Public Const cstRegKey As String = "SOFTWARE\Cynoren\ES2016"
         Public Shared Function GetReg(ByVal name As String) As String
             Dim strValue As String = ""
@@ -45,7 +45,7 @@ Namespace ESWeb10.ESWeb10
         Optional ByVal esServerName As String = "", _
         Optional ByVal db As String = "", _
         Optional ByVal verCode As String = "", _
-        Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.ErOK _
+        Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.kLoginNoError _
         ) As Boolean
 
             Dim cs As CESTypeConnState
@@ -156,7 +156,7 @@ Namespace ESWeb10.ESWeb10
             End If
 
             '得到sqlServer版本
-            If thisConn.m_stateForEsCore3.dbmsType = XDBMS.XDBMS_SQLSERVER Then thisConn.m_stateForEsCore3.dbMajorVersion = DBHelper.GetSqlServerVer(thisConn.m_stateForEsCore3)
+            If thisConn.m_stateForEsCore3.dbmsType = DBMSTypes.SqlServer Then thisConn.m_stateForEsCore3.dbMajorVersion = DBHelper.GetSqlServerVer(thisConn.m_stateForEsCore3)
 
             Dim oEsHome As New ESHome
             Dim oRepo As New ESHomeRepo

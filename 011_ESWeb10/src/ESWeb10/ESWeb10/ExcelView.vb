@@ -1,7 +1,7 @@
 Imports System.Web
 Imports System.Drawing
 Namespace ESWeb10.ESWeb10
-Public Class ExcelView
+Partial Public Class ExcelView
     Shared Function stdType2TdStyle(ByVal stdType As Integer) As editStyle
         Return stdType2TdStyleNew(stdType, Nothing)
     End Function
@@ -46,7 +46,7 @@ Public Class ExcelView
     End Function
 
     Shared Function MakeImg(ByRef oCell As Hashtable, ByVal sheetNo As Integer, ByVal r As Long, ByVal c As Long, ByRef arrT As ArrayList,
-                            ByVal mRm As Resources.ResourceManager,
+                            ByVal mRm As System.Resources.ResourceManager,
                             ByVal rowsHidden As Dictionary(Of Integer, Integer),
                             ByVal rowsNotstd As Dictionary(Of Integer, Integer),
                             ByVal stdHeight As Double,
@@ -257,7 +257,7 @@ Public Class ExcelView
             hrefT &= "javascript:fileview("""
         End If
         Dim src As String = oCell("src")
-        If Configuration.ConfigurationManager.AppSettings("LinkURLEncode") Is Nothing OrElse Configuration.ConfigurationManager.AppSettings("LinkURLEncode") = "1" Then
+        If System.Configuration.ConfigurationManager.AppSettings("LinkURLEncode") Is Nothing OrElse System.Configuration.ConfigurationManager.AppSettings("LinkURLEncode") = "1" Then
             hrefT &= "../chart/" & page.Server.UrlPathEncode(src.Substring(Len("../chart/")))
         Else
             hrefT &= src
@@ -367,7 +367,7 @@ Public Class ExcelView
 
     Shared Function GetPicFileToLocal(ByVal sPicNo As String, ByVal thisConn As connInfo, Optional ByRef path As String = "", Optional ByVal picOrLink As Integer = 1) As String
         Dim f As String = ""
-        Dim m As CLDBM.cESM = New CLDBM.cESM()
+        Dim m As cESM = New cESM()
         m.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         path = m.picToLocal(sPicNo, picOrLink)
         If m.ErrNumber <> 0 Then
@@ -396,7 +396,7 @@ Public Class ExcelView
         Dim localPath As String = ""
         Dim sImgNo As String
 
-        Dim thisDba As CLDBCommon.IDBAccessor = CLDBCommon.DBHelper.CreateDba2Local(thisConn.localDBKey, "")
+        Dim thisDba As CLDBCommon.IDBAccessor = DBHelper.CreateDba2Local(thisConn.localDBKey, "")
         While (enumT.MoveNext)
             oCellTemp = enumT.Current
             btCode = oCellTemp("bt")

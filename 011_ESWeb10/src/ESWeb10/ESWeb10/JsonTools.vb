@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Web
 
 Namespace ESWeb10.ESWeb10
-    Public Class JsonTools
+    Partial Public Class JsonTools
 
         Public Shared Function Xml2Json(node As XmlElement, Optional needESC As Boolean = True) As String
             Dim atts As XmlAttributeCollection = node.Attributes

@@ -628,7 +628,7 @@ Partial Public Class Main1
             Dim leftCls As String = ""
             Dim h As String = ""
 
-            For Each child As Xml.XmlElement In moBaseBook.moBkRoot
+            For Each child As System.Xml.XmlElement In moBaseBook.moBkRoot
 
                 If child.ChildNodes.Count <> 0 Then
 
@@ -1878,7 +1878,7 @@ Partial Public Class Main1
         Dim filter = New CESType_FilterRule()
         With filter
             .rtIds = moBaseBook.BookProp.RtId
-            .RuleType = CESType_FilterRule.ERuleTypes.esWebSave
+            .RuleType = CStr(Enum_RuleType.eRuleUpd)
             If moBaseBook.BookProp.wftId > 0 Then
                 .wftId = moBaseBook.BookProp.wftId
             End If
@@ -1887,7 +1887,7 @@ Partial Public Class Main1
         [oR] = oRepo.GetAll(filter)
         If oRepo.ErrNumber = 0 Then
             For i As Integer = 0 To [oR].Count - 1
-                PubWeb.f_appItemToList([oR].Item(i).RuleId, sRules, ",", True)
+                pubfunc.f_appItemToList([oR].Item(i).RuleId, sRules, ",", True)
             Next
         End If
         oScript += "ES.ActiveBook.rulesBeforeSave = """ & sRules & """;" + vbCrLf

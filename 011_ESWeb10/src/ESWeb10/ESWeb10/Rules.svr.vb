@@ -12,7 +12,7 @@ Imports ESCore3
 Imports System.Text.RegularExpressions
 Imports ADODB
 Namespace ESWeb10.ESWeb10
-    Public Class Rules
+    Partial Public Class Rules
 
 
         Public errNumber As Integer
@@ -107,7 +107,7 @@ Namespace ESWeb10.ESWeb10
             ' With an empty root, Apply finds no child nodes and resets the agent's InputVar to
             ' "".
             If inputRoot Is Nothing Then
-                Dim uio As New Xml.XmlDocument
+                Dim uio As New System.Xml.XmlDocument
                 inputRoot = uio.CreateElement("allInputVars")
             End If
             Dim rng As New xlRng
@@ -211,9 +211,9 @@ Namespace ESWeb10.ESWeb10
             Dim hasMatchRng As Boolean = False
             Dim sDestTab_ForReOrder As String
             If manualFill Then
-                If (oDestTab.Style <> CESEnum_TabStyle.Eform) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
+                If (oDestTab.Style <> CESEnum_TabStyle.simple) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
             ElseIf manualApply Then
-                If (oDestTab.Style <> CESEnum_TabStyle.Eform) And Not oRule.FillManner.hasMatchOp And Not oRule.FillManner.fillAtTop Then
+                If (oDestTab.Style <> CESEnum_TabStyle.simple) And Not oRule.FillManner.hasMatchOp And Not oRule.FillManner.fillAtTop Then
                     If Rule_rngInDestTab_(manualFillRng, oDestTab) Then
                         ' Converts the selected cell to a 1-based record number, using rows for
                         ' horizontal tables and columns otherwise. Example: table rows start at 5
@@ -241,7 +241,7 @@ Namespace ESWeb10.ESWeb10
                 ' is in rules, expandThenReturn stops here before the query runs.
                 If oRule.FillManner.IfDelRow And oDestTab.RecNum > 2 Then
                     expanded = True
-                    If PubWeb.f_itemExists(oRule.RuleId, rules, ",") Then
+                    If pubfunc.f_itemExists(oRule.RuleId, rules, ",") Then
                         If expandThenReturn Then Return True
                     End If
                 End If
@@ -278,7 +278,7 @@ Namespace ESWeb10.ESWeb10
                 End If
 
                 ' Same early return after the query, for requested rules that expanded the table.
-                If PubWeb.f_itemExists(oRule.RuleId, rules, ",") Then
+                If pubfunc.f_itemExists(oRule.RuleId, rules, ",") Then
                     If expanded Then
 
 
@@ -328,14 +328,14 @@ skipTheRule:
                     If Not hasMatchRng Then manualFillRng = Nothing
                     hasMatchRng = False
                     If manualFill Then
-                        If (oDestTab.Style <> CESEnum_TabStyle.Eform) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
+                        If (oDestTab.Style <> CESEnum_TabStyle.simple) And oRule.FillManner.hasMatchOp Then hasMatchRng = Rule_rngInDestTab_(manualFillRng, oDestTab)
                     End If
 
                     ' startR carries over only while consecutive rules fill the same list table
                     ' without a match op or fillAtTop. The previous rule may have moved it, since
                     ' Rule_FillMatch_ writes MaxRn + 1 back through its ByRef argument. Every
                     ' other case restarts at record 1.
-                    If oDestTab.Style = CESEnum_TabStyle.Eform Or oRule.FillManner.hasMatchOp Or oRule.FillManner.fillAtTop Or oDestTab.LocalName <> oLastDestTab.LocalName Then
+                    If oDestTab.Style = CESEnum_TabStyle.simple Or oRule.FillManner.hasMatchOp Or oRule.FillManner.fillAtTop Or oDestTab.LocalName <> oLastDestTab.LocalName Then
                         startR = 1
                     End If
                 Else
@@ -410,7 +410,7 @@ skipTheRule:
                 sNoExistRuleNames = ruleNames
             ElseIf oRules.Count <> cntRules Then
                 For i = 0 To cntRules - 1
-                    If Not Pubfunc.f_itemExists(oRules(i).RuleName, ruleNames, ",") Then Call PubWeb.f_appItemToList(tRuleNames(i), sNoExistRuleNames, ",", True)
+                    If Not Pubfunc.f_itemExists(oRules(i).RuleName, ruleNames, ",") Then Call pubfunc.f_appItemToList(tRuleNames(i), sNoExistRuleNames, ",", True)
                 Next
             End If
             If Len(sNoExistRuleNames) > 0 Then
@@ -491,7 +491,7 @@ skipTheRule:
                 '需要填写数据字段
                 Rule_TriggerRule(PubWeb.f_setMinus(sDestFlds, sClearFlds, ","), oDestTab, m_oRuleAgent, m_sFldsTriggerAutoId, m_sBindTabs, m_sFldsTriggerEncode, m_sBindTabsEncode)
 
-                If oDestTab.Style = CESEnum_TabStyle.Eform Then
+                If oDestTab.Style = CESEnum_TabStyle.simple Then
                     moBaseBook.showData_1_(oDestTab, (False), sDestFlds, sClearFlds, existingCol, (False), rule.IsNullLock, rule.IsUnLock)
                 ElseIf rule.FillManner.hasMatchOp Then        '如果可能匹配：
                     Me.Rule_FillMatch_(rule, hFldCleared, hasMatchRng, matchRng, startR, insBatch, fillNotMatched)
@@ -521,13 +521,13 @@ skipTheRule:
 
             oRule.GetInfo(sFldList, fillOp, sClearFlds, existingCol, delRows, fillNotMatchedData, sFillAutoIdFlds, sFillFixedValueFldList)
 
-            Dim oDestTab As cTabSet.xlTable = m_oTabs.item(oRule.DestTabLocalName)
+            Dim oDestTab As xlTable = m_oTabs.item(oRule.DestTabLocalName)
 
             ' A cross table keeps its data in table "T" & tabId & "_0". With IfClearDataFld, all
             ' of that table's fields are cleared from lStartR.
             If oDestTab.IsCross Then
                 If oRule.FillManner.IfClearDataFld Then
-                    Dim sCrossDataTab As cTabSet.xlTable = m_oTabs.item("T" & oDestTab.tabId & "_0")
+                    Dim sCrossDataTab As xlTable = m_oTabs.item("T" & oDestTab.tabId & "_0")
                     moBaseBook.Rule_clearFlds(hFldCleared, sCrossDataTab, sCrossDataTab.fldsList, fillOp, False, Nothing, lStartR, oDestTab.Style, False, "")
                 End If
 
@@ -638,14 +638,14 @@ skipTheRule:
                     ' Auto-id and encode fields are merged as sets. The table is listed as bound
                     ' only when it is not an Eform.
                     PubWeb.f_mergeSet(fldsTriggerAutoId, fld.TriggerAutoId, ",")
-                    If t.style <> CESEnum_TabStyle.Eform Then
-                        PubWeb.f_appItemToList(t.LocalName, bindTabs, ",", True)
+                    If t.style <> CESEnum_TabStyle.simple Then
+                        pubfunc.f_appItemToList(t.LocalName, bindTabs, ",", True)
                     End If
                 End If
                 If Not String.IsNullOrEmpty(fld.TriggerEncode) Then
                     PubWeb.f_mergeSet(fldsTriggerEncode, fld.TriggerEncode, ",")
-                    If t.style <> CESEnum_TabStyle.Eform Then
-                        PubWeb.f_appItemToList(t.LocalName, bindTabsEncode, ",", True)
+                    If t.style <> CESEnum_TabStyle.simple Then
+                        pubfunc.f_appItemToList(t.LocalName, bindTabsEncode, ",", True)
                     End If
                 End If
                 fld = Nothing
@@ -657,7 +657,7 @@ skipTheRule:
         ''' not checked.
         ''' </summary>
         Friend Function Rule_rngInDestTab_(ByRef rng As xlRng, ByRef t As xlTable) As Boolean
-            If t.Style = CESEnum_TabStyle.Eform Then Return False
+            If t.Style = CESEnum_TabStyle.simple Then Return False
             If rng Is Nothing Then Return False
             Dim sheetIdx As Integer = rng.sheetIdx, r1 As Integer = rng.r1, c1 As Integer = rng.c1
             Dim FldId As Integer
@@ -672,7 +672,7 @@ skipTheRule:
         Private Function xlBook_CheckCellInFld(ByVal sheetId As Integer, ByVal r1 As Integer,
                ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByRef rtfId As Integer, ByRef rtfName As String,
             Optional ByRef bt As CESEnum_BaseType = 2, _
-            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.Eform) As Object
+            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.simple) As Object
 
             Dim f As xlField = Nothing
             Dim res As Object = Me.CheckCellInFld(sheetId, r1, c1, r2, c2, f, style)
@@ -689,7 +689,7 @@ skipTheRule:
         End Function
         Friend Function CheckCellInFld(ByVal sheetId As Integer, ByVal r1 As Integer,
                ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByRef f As xlField,
-            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.Eform, Optional ByRef t0 As xlTable = Nothing, Optional ByRef singleFld As Boolean = False) As Boolean
+            Optional ByRef style As CESEnum_TabStyle = CESEnum_TabStyle.simple, Optional ByRef t0 As xlTable = Nothing, Optional ByRef singleFld As Boolean = False) As Boolean
 
             CheckCellInFld = False
             singleFld = True
@@ -780,7 +780,7 @@ skipTheRule:
                             If oFld IsNot Nothing Then
                                 ' Only fields that exist in their table are kept. Each listed
                                 ' table is then loaded with its list, which may be empty.
-                                PubWeb.f_appItemToList(tTmp, lidOfFldClection.Item(sTmp), ",", True)
+                                pubfunc.f_appItemToList(tTmp, lidOfFldClection.Item(sTmp), ",", True)
 
                             End If
 
@@ -808,7 +808,7 @@ skipTheRule:
                     sTmp = ""
                     For Each fldElmt In tabnode.ChildNodes
                         If fldElmt.GetAttribute("id") > 0 Then
-                            PubWeb.f_appItemToList("F" & fldElmt.GetAttribute("id"), sTmp, ",", True)
+                            pubfunc.f_appItemToList("F" & fldElmt.GetAttribute("id"), sTmp, ",", True)
 
                         End If
                     Next
@@ -841,7 +841,7 @@ skipTheRule:
                                 For k = 0 To lmaxFld
                                     tTmp = tIdOfFld(k)
                                     If oTab(tTmp) IsNot Nothing Then
-                                        PubWeb.f_appItemToList(tTmp, sFldsOfTab, ",", True)
+                                        pubfunc.f_appItemToList(tTmp, sFldsOfTab, ",", True)
 
                                         sTmp = PubWeb.f_setMinus(sTmp, tTmp, ",")
                                     End If
@@ -863,7 +863,7 @@ skipTheRule:
             ' Switch takes the first true pair, so a new book counts as new even if it is
             ' read-only. Otherwise the ops are nonNewBook, plus tmpSaveBook when the book is
             ' temp-saved.
-            Dim sOps As String = Switch(thisBook.IsNew, Enum_esRuleOp.NewBook,
+            Dim sOps As String = Interaction.Switch(thisBook.IsNew, Enum_esRuleOp.NewBook,
                                thisBook.IsReadOnly, Enum_esRuleOp.ReadOnlyBook,
                                True, Enum_esRuleOp.nonNewBook & IIf(thisBook.WiIsTempSaved, "," & Enum_esRuleOp.tmpSaveBook, ""))
 
@@ -892,18 +892,18 @@ skipTheRule:
             For i = 0 To oRules.Count - 1
                 ruleType = oRules.Item(i).RuleType
                 If PubWeb.f_hasIntersection(oRules.Item(i).Op, op, ",") Then
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
-                    PubWeb.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
+                    pubfunc.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
                     iHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                    PubWeb.f_appItemToList(CStr(iHide), appHides, ",", False)
+                    pubfunc.f_appItemToList(CStr(iHide), appHides, ",", False)
                     If iHide = 1 Then
                         ' Descriptions are joined with "###", so commas inside a description don't
                         ' split it. A hidden rule adds a single space so positions stay aligned
                         ' with ids, types and appHides.
-                        PubWeb.f_appItemToList(" ", ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(" ", ruleDescs, "###", False)
                     Else
-                        PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
                     End If
                 End If
             Next
@@ -916,15 +916,15 @@ skipTheRule:
             For i = 0 To oRules.Count - 1
                 ruleType = oRules.Item(i).RuleType
                 If PubWeb.f_hasIntersection(oRules.Item(i).Op, op, ",") Then
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
-                    PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
-                    PubWeb.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ",", True)
+                    pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ",", True)
+                    pubfunc.f_appItemToList(CStr(CInt(ruleType)), ruleTypes, ",", False)
                     iHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                    PubWeb.f_appItemToList(CStr(iHide), appHides, ",", False)
+                    pubfunc.f_appItemToList(CStr(iHide), appHides, ",", False)
                     If iHide = 1 Then
-                        PubWeb.f_appItemToList(" ", ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(" ", ruleDescs, "###", False)
                     Else
-                        PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
+                        pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs, "###", False)
                     End If
                 End If
             Next
@@ -939,7 +939,7 @@ skipTheRule:
                     sChangedFlds = ""
                     Dim i As Integer
                     For i = 0 To UBound(tFlds)
-                        PubWeb.f_appItemToList(Split(tFlds(i), ":")(1), sChangedFlds, ",", True)
+                        pubfunc.f_appItemToList(Split(tFlds(i), ":")(1), sChangedFlds, ",", True)
                     Next
                 End If
                 ' Every "F" is removed, so "F3,F7" becomes "3,7" to compare with @i.
@@ -951,7 +951,7 @@ skipTheRule:
 
                     Dim thisFld As XmlElement
                     For Each thisFld In node
-                        PubWeb.f_appItemToList(thisFld.GetAttribute("rules"), rules, ",", True)
+                        pubfunc.f_appItemToList(thisFld.GetAttribute("rules"), rules, ",", True)
                     Next
                 End If
             End If

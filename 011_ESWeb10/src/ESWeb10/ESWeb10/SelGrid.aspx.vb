@@ -40,8 +40,8 @@ Partial Public Class SelGrid
     ''添加一个procedure,显示部门下的用户
     Private Sub showDeptUsers()
         Dim i As Integer
-        Dim objUsers As New ESCore3.ESUsers
-        Dim objUser As ESCore3.ESUser
+        Dim objUsers As New ESUsers
+        Dim objUser As ESUser
         Dim t As String = ViewState("ids")
 
         Try
@@ -83,8 +83,8 @@ Partial Public Class SelGrid
     End Sub
     Private Sub showRoleUsers()
         Dim i As Integer, j As Integer, selDeptId As Integer
-        Dim objUsers As ESCore3.ESUsers
-        Dim objUser As ESCore3.ESUser
+        Dim objUsers As ESUsers
+        Dim objUser As ESUser
         Dim DeptIds() As Object
         Dim ids As String = ViewState("ids")
 
@@ -117,7 +117,7 @@ Partial Public Class SelGrid
                         '如果 strAssignedUsers 不为空，则判断当前用户是否在候选人中
                         If Not (String.IsNullOrEmpty(strAssignedUsers)) Then
                             ' When a candidate list exists, only users in that list are kept.
-                            If Not (PubWeb.f_itemExists(objUser.Id, strAssignedUsers, ",")) Then
+                            If Not (pubfunc.f_itemExists(objUser.Id, strAssignedUsers, ",")) Then
                                 Continue For
                             End If
                         End If

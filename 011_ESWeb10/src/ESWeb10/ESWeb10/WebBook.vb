@@ -14,7 +14,7 @@ Namespace ESWeb10.ESWeb10
 ''' Failures are reported through errNumber and errDesc instead of being thrown. The template,
 ''' tables, rule lists and menu hashtables fill on first use and are never reset.
 ''' </summary>
-Public Class WebBook
+Partial Public Class WebBook
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     ' 用于web的
     ' 由于ocx与aspx之间数据传输困难，因此ws不再保留ocx所使用的系列函数，如处理对newbook、buildbook等函数的支持，
@@ -206,7 +206,7 @@ Public Class WebBook
 
         End If
         For Each qr In m_oRuleQrys
-            If Pubfunc.f_itemExists(CStr(CESEnum_RuleOp.Interval), qr.Op, ",") Then
+            If Pubfunc.f_itemExists(CStr(Enum_esRuleOp.eFill_Interval), qr.Op, ",") Then
                 RulesInterval &= qr.RuleId & ":" & qr.HInterval * IIf(qr.IntervalUnit = CESEnum_TimeUnit.min, 60, 1) & ";"
             End If
         Next
@@ -219,7 +219,7 @@ Public Class WebBook
         Dim UpdRuleType As String = ""
 
         If m_oRuleQrys.Count <> 0 Then
-            Call Rules.GetQryRules(m_oRuleQrys, QryRuleIDs, CStr(CESEnum_RuleOp.Manual), QryRuleNames, UpdRuleIDs, UpdRuleNames, UpdRuleType)
+            Call Rules.GetQryRules(m_oRuleQrys, QryRuleIDs, CStr(Enum_esRuleOp.eFill_Manual), QryRuleNames, UpdRuleIDs, UpdRuleNames, UpdRuleType)
         End If
         If m_oRuleUpds.Count <> 0 Then
             Call Rules.GetQryRules(m_oRuleUpds, QryRuleIDs, CStr(4), QryRuleNames, UpdRuleIDs, UpdRuleNames, UpdRuleType)
@@ -243,17 +243,17 @@ Public Class WebBook
         For i = 0 To m_oRuleQrys.Count - 1
             ' Only click-triggered query rules flagged AppMenu are offered, while every update
             ' rule flagged AppMenu is.
-            If PubWeb.f_itemExists(CStr(CESEnum_RuleOp.Click), m_oRuleQrys.Item(i).Op, ",") AndAlso m_oRuleQrys.Item(i).AppMenu Then
-                Call PubWeb.f_appItemToList(m_oRuleQrys.Item(i).RuleId, QryRuleIDs, ",", True)
-                Call PubWeb.f_appItemToList(m_oRuleQrys.Item(i).RuleName, QryRuleNames, ",", True)
-                Call PubWeb.f_appItemToList(CStr(m_oRuleQrys.Item(i).RuleType), QryRuleType, ",", False)
+            If pubfunc.f_itemExists(CStr(Enum_esRuleOp.eFill_Manual), m_oRuleQrys.Item(i).Op, ",") AndAlso m_oRuleQrys.Item(i).AppMenu Then
+                Call pubfunc.f_appItemToList(m_oRuleQrys.Item(i).RuleId, QryRuleIDs, ",", True)
+                Call pubfunc.f_appItemToList(m_oRuleQrys.Item(i).RuleName, QryRuleNames, ",", True)
+                Call pubfunc.f_appItemToList(CStr(m_oRuleQrys.Item(i).RuleType), QryRuleType, ",", False)
             End If
         Next
         For i = 0 To m_oRuleUpds.Count - 1
             If m_oRuleUpds.Item(i).AppMenu Then
-                Call PubWeb.f_appItemToList(m_oRuleUpds.Item(i).RuleId, QryRuleIDs, ",", True)
-                Call PubWeb.f_appItemToList(m_oRuleUpds.Item(i).RuleName, QryRuleNames, ",", True)
-                Call PubWeb.f_appItemToList(CStr(m_oRuleUpds.Item(i).RuleType), QryRuleType, ",", False)
+                Call pubfunc.f_appItemToList(m_oRuleUpds.Item(i).RuleId, QryRuleIDs, ",", True)
+                Call pubfunc.f_appItemToList(m_oRuleUpds.Item(i).RuleName, QryRuleNames, ",", True)
+                Call pubfunc.f_appItemToList(CStr(m_oRuleUpds.Item(i).RuleType), QryRuleType, ",", False)
             End If
         Next
         If QryRuleIDs.Length <> 0 Then
@@ -365,7 +365,7 @@ Public Class WebBook
             RqRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
             Dim rType = New CESType_FilterRule
             rType.rtIds = thisBook.RtId
-            rType.RuleType = CStr(CESEnum_RuleType.Query)
+            rType.RuleType = CStr(Enum_RuleType.eRuleQry)
             If thisBook.wftId > 0 Then rType.wftId = thisBook.wftId
             m_oRuleQrys = RqRepo.GetAll(rType)
             If RqRepo.ErrNumber <> 0 Then
@@ -382,7 +382,7 @@ Public Class WebBook
             rType = New CESType_FilterRule
             rType.rtIds = thisBook.RtId
             rType.RuleType = ""
-            rType.SuperRuleType = CInt(CESEnum_RuleType.Operation)
+            rType.SuperRuleType = CInt(Enum_RuleType.eRuleUpd)
             If thisBook.wftId > 0 Then rType.wftId = thisBook.wftId
             m_oRuleUpds = oRuleUpdRepo.GetAll(rType)
         End If
@@ -398,7 +398,7 @@ Public Class WebBook
         Dim rtDbLocal As ESRtTableRepo
         Dim oTmprp As cTmp
         Dim oTmprps As cTmpRepo
-        Dim oTSRoot As Xml.XmlElement = Nothing
+        Dim oTSRoot As System.Xml.XmlElement = Nothing
         Dim tpRoot_xml_string As String
         Dim fldIdsHasAutoIdBeforeSave As String
         '默认，为后台cal安全检查取出原tpRoot，框架本身自动对结构进行了修改，应注意这一点
@@ -414,7 +414,7 @@ Public Class WebBook
             Err.Raise(-1, , "web 格式有误 (-2)。")
         End If
 
-        Dim doc As Xml.XmlDocument = New Xml.XmlDocument()
+        Dim doc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
         Try
             doc.LoadXml(sTpRoot)
         Catch exc As Exception
@@ -519,29 +519,29 @@ Public Class WebBook
     '-- Desc: 设置fnode的tpara属性
     '-- Modi: 10/05/03 content改为属性可单独使用, 增加树节点对其他字段值 的支持
     '-------------------------------------------------------------------------
-    Private Sub SetFNodeTPara(ByVal sSpec As String, oFNode As Xml.XmlElement)
-        Dim oDoc As New Xml.XmlDocument
+    Private Sub SetFNodeTPara(ByVal sSpec As String, oFNode As System.Xml.XmlElement)
+        Dim oDoc As New System.Xml.XmlDocument
         Dim dc As String
-        Dim cNodes As Xml.XmlNodeList
-        Dim cNode As Xml.XmlElement
-        Dim oFRoot As Xml.XmlElement
-        Dim ptors As Xml.XmlElement
+        Dim cNodes As System.Xml.XmlNodeList
+        Dim cNode As System.Xml.XmlElement
+        Dim oFRoot As System.Xml.XmlElement
+        Dim ptors As System.Xml.XmlElement
         Dim sPNames As String = ""
 
         oDoc.LoadXml(sSpec)
         oFRoot = oDoc.DocumentElement
-        ptors = CType(oFRoot.SelectSingleNode("params"), Xml.XmlElement)
+        ptors = CType(oFRoot.SelectSingleNode("params"), System.Xml.XmlElement)
         If Not ptors Is Nothing Then
             cNodes = ptors.SelectNodes("*[@paramsymbol=" & CStr(CESEnum_ValueType.field) & "]")
             For Each cNode In cNodes
-                PubWeb.f_appItemToList(GetRtfIdInPara_(cNode.GetAttribute("paramname")), sPNames, ",", True)
+                pubfunc.f_appItemToList(GetRtfIdInPara_(cNode.GetAttribute("paramname")), sPNames, ",", True)
             Next
         End If
 
         cNodes = oFRoot.SelectNodes("rtts/t/f")
         If cNodes.Count > 0 Then
             For Each cNode In cNodes
-                PubWeb.f_appItemToList(cNode.GetAttribute("id"), sPNames, ",", True)
+                pubfunc.f_appItemToList(cNode.GetAttribute("id"), sPNames, ",", True)
             Next
         End If
         If sPNames.Length > 0 Then
@@ -549,7 +549,7 @@ Public Class WebBook
             If oFNode.HasAttribute("tpara") Then
                 dc = oFNode.GetAttribute("tpara")
                 For Each sf As String In sPNames.Split(","c)
-                    PubWeb.f_appItemToList(sf, dc, ",", True)
+                    pubfunc.f_appItemToList(sf, dc, ",", True)
                 Next
                 sPNames = dc
             End If
@@ -668,7 +668,7 @@ Public Class WebBook
     '           as system.xml.xmlnode
 
     Private Function NewNode(ByRef PNode As XmlElement, ByVal tag As String, ByVal ParamArray atts() As Object) As XmlElement
-        Dim doc As Xml.XmlDocument
+        Dim doc As System.Xml.XmlDocument
         Dim oItem As XmlElement
         Dim ic, i As Integer
 
@@ -746,7 +746,7 @@ Public Class WebBook
                     End If
                 End If
             End If
-            Dim oSheet As Xml.XmlElement
+            Dim oSheet As System.Xml.XmlElement
             ' View级属性设置 from esc3        
             If thisBook.canPrintCase Then
                 Dim shetPrintRepo = New ESSheetPropRepo()
@@ -761,10 +761,10 @@ Public Class WebBook
             End If
 
             ' ts 节点的设置
-            oSheet = CType(tpRoot.SelectSingleNode("ts"), Xml.XmlElement)
+            oSheet = CType(tpRoot.SelectSingleNode("ts"), System.Xml.XmlElement)
             Call case_setArea(oSheet, sLockFlds, sHideFlds, thisBook.IsReadOnly, thisBook.bWiIsReadOnly)  '设置表单一致性
             Dim cssNode As XmlElement
-            cssNode = CType(tpRoot.SelectSingleNode("WebContent/css"), Xml.XmlElement)
+            cssNode = CType(tpRoot.SelectSingleNode("WebContent/css"), System.Xml.XmlElement)
             If cssNode IsNot Nothing Then
                 Call setFldCss(oSheet, cssNode)  '设置表单一致性
             End If
@@ -772,8 +772,8 @@ Public Class WebBook
             '前端图表处理
             Dim bkNode As XmlElement
             Dim chartsNode As XmlElement
-            chartsNode = CType(tpRoot.SelectSingleNode("WebContent/charts"), Xml.XmlElement)
-            bkNode = CType(tpRoot.SelectSingleNode("WebContent/bk"), Xml.XmlElement)
+            chartsNode = CType(tpRoot.SelectSingleNode("WebContent/charts"), System.Xml.XmlElement)
+            bkNode = CType(tpRoot.SelectSingleNode("WebContent/bk"), System.Xml.XmlElement)
             If chartsNode IsNot Nothing Then
                 Call setSheetToNo(chartsNode, bkNode) '设置与sheet相关联的折线图的关系
             End If
@@ -781,7 +781,7 @@ Public Class WebBook
             If Not thisBook.IsReadOnly Then          ' 批量修改状态不处理格式
                 Dim stsRoot As XmlElement
                 ' 只用于获取字段格式信息，自动调整数值格式和修正字段长度时需要用到
-                stsRoot = CType(tpRoot.SelectSingleNode("WebContent/sts"), Xml.XmlElement)
+                stsRoot = CType(tpRoot.SelectSingleNode("WebContent/sts"), System.Xml.XmlElement)
                 Call setFldFormat(stsRoot, oSheet)
             End If
 
@@ -1158,11 +1158,11 @@ Public Class WebBook
                                 End Using
 
                             End If
-                            PubWeb.f_appItemToList(fldKey, dt, ",", True)
+                            pubfunc.f_appItemToList(fldKey, dt, ",", True)
                             '在自动明细表不清空的处理
-                            PubWeb.f_appItemToList(fldKey, sNoClearFlds, ",", True)
+                            pubfunc.f_appItemToList(fldKey, sNoClearFlds, ",", True)
                             If oT.Style = CESEnum_TabStyle.row_tab Then
-                                PubWeb.f_appItemToList(fldKey, itemsD(.HeadMark), ",", True)
+                                pubfunc.f_appItemToList(fldKey, itemsD(.HeadMark), ",", True)
                             End If
                         End If
                     End With
@@ -1289,7 +1289,7 @@ Public Class WebBook
                 vFlds = vKey
                 If totFlds.ContainsKey(vFlds) Then
                     flds = totFlds(vFlds)
-                    PubWeb.f_appItemToList(key, flds, ",", True)
+                    pubfunc.f_appItemToList(key, flds, ",", True)
                     totFlds(vFlds) = flds
                 Else
                     totFlds.Add(vFlds, key)
@@ -1521,7 +1521,7 @@ Public Class WebBook
 gotTreeFilterInfo:
                     Next
 
-                    valueStrList = valueStrList & off(CInt(IIf(tpv, -1, field.tabId)))    ' -1 -> 全部表, 否则 field.tabId
+                    valueStrList = valueStrList & off.coordinatesEx(CInt(IIf(tpv, -1, field.tabId)))    ' -1 -> 全部表, 否则 field.tabId
                 Next
             End If
             infoL = New Collections.ArrayList(2)

@@ -4,7 +4,7 @@ Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 
 Namespace ESWeb10.ESWeb10
-    Public Class WebPubFunc
+    Partial Public Class WebPubFunc
         Public Shared m_sVer As String = "1.0.0"
 
         ''' <summary>

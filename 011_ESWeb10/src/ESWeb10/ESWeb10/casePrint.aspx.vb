@@ -312,15 +312,15 @@ Partial Public Class CasePrint
 		Dim rcXml1 As String = thisBook.moTpRoot.OuterXml
 		Dim rcXml_rc As String = rcXml
 		Dim shapeXml As String = MakeShapeXML(thisBook, rcXml)
-		Dim PrintProp As String = thisBookData.printProp
+		Dim PrintProp As String
 		'PrintProp该属性不是xml格式，需要先使用sec/sec.js 解密
-		PrintProp = PubWeb.Decrypt(PrintProp, PubWeb.esSec_op.printXml)
+		PrintProp = PubWeb.Decrypt(thisBookData.printProp, PubWeb.esSec_op.printXml)
 		'使用DOM xml格式输出
 		PrintProp = publicCls.Print_getCasePrintProp(PrintProp)
 		Dim rtid As String = thisBookData.thisBook.RtId
 		Dim shcount As Integer = 0
 
-		Dim xmlDoc As New Xml.XmlDocument()
+		Dim xmlDoc As New System.Xml.XmlDocument()
 		Dim Str_Prop As String = ""
 		xmlDoc.LoadXml(PrintProp)
 		shcount = xmlDoc.DocumentElement.SelectNodes(String.Format("RT[@RtId='{0}']/Sheet", rtid)).Count
@@ -568,7 +568,7 @@ Partial Public Class CasePrint
 		Temp3 = ""
 
 
-		Dim xmlDoc As New Xml.XmlDocument()
+		Dim xmlDoc As New System.Xml.XmlDocument()
 		Dim printerProp As New Dictionary(Of String, String)
 
 		thisBookKey = Request.QueryString("k")
@@ -688,7 +688,7 @@ Partial Public Class CasePrint
 		thisBookData = CType(Me.mhBookDatas(thisBookKey), BookData)
 		rtid = thisBookData.thisBook.RtId
 		Try
-			Dim propDoc As New Xml.XmlDocument()
+			Dim propDoc As New System.Xml.XmlDocument()
 			propDoc.LoadXml(publicCls.Print_getCasePrintProp(PubWeb.Decrypt(thisBookData.printProp, PubWeb.esSec_op.printXml)))
 			' The count is capped at the number of Sheet nodes stored for this RtId.
 			sheetCount = Math.Min(sheetCount, propDoc.DocumentElement.SelectNodes(String.Format("RT[@RtId='{0}']/Sheet", rtid)).Count)

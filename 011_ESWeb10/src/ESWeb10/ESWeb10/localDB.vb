@@ -3,7 +3,7 @@ Namespace ESWeb10.ESWeb10
 ''' Writes report XML into the per-session local database, always replacing the rows of one case kk,
 ''' and reads dropdown lists per case.
 ''' </summary>
-Public Class localDB
+Partial Public Class localDB
     Const cstKey As String = ""
     ''' <summary>
     ''' Returns False without rebuilding when a local database already exists and createDBAlways is

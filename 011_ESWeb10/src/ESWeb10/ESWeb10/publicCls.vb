@@ -107,7 +107,7 @@ Namespace ESWeb10.ESWeb10
             '匹配更长的空白位置
             tc = New System.Web.UI.WebControls.TableCell
             tr.Cells.Add(tc)
-            tr.BackColor = Drawing.Color.FromName(bgColor)
+            tr.BackColor = System.Drawing.Color.FromName(bgColor)
         End Sub
 
         '创建下拉列表,并根据默认值来设定之
@@ -1551,29 +1551,29 @@ Namespace ESWeb10.ESWeb10
                             fold_nodeStyle = cellnum("color" & fold_nodeNum).ToString()
                             Select Case fold_nodeStyle
                                 Case "[黑色]", "[black]"
-                                    tc.ForeColor = Drawing.Color.Black
+                                    tc.ForeColor = System.Drawing.Color.Black
                                 Case "[白色]", "[White]"
-                                    tc.ForeColor = Drawing.Color.White
+                                    tc.ForeColor = System.Drawing.Color.White
                                 Case "[红色]", "[red]"
-                                    tc.ForeColor = Drawing.Color.Red
+                                    tc.ForeColor = System.Drawing.Color.Red
                                 Case "[青色]", "[cyan]"
-                                    tc.ForeColor = Drawing.Color.Cyan
+                                    tc.ForeColor = System.Drawing.Color.Cyan
                                 Case "[蓝色]", "[blue]"
-                                    tc.ForeColor = Drawing.Color.Blue
+                                    tc.ForeColor = System.Drawing.Color.Blue
                                 Case "[黄色]", "[yellow]"
-                                    tc.ForeColor = Drawing.Color.Yellow
+                                    tc.ForeColor = System.Drawing.Color.Yellow
                                 Case "[洋红]", "[fuchsia]"
-                                    tc.ForeColor = Drawing.Color.Fuchsia
+                                    tc.ForeColor = System.Drawing.Color.Fuchsia
                                 Case "[绿色]", "[green]"
-                                    tc.ForeColor = Drawing.Color.Green
+                                    tc.ForeColor = System.Drawing.Color.Green
                                 Case Else
-                                    tc.ForeColor = Drawing.Color.FromArgb(ffontcolor)
+                                    tc.ForeColor = System.Drawing.Color.FromArgb(ffontcolor)
                             End Select
                         End If
                     Else
-                        If tc.ForeColor <> Drawing.Color.Red Then
+                        If tc.ForeColor <> System.Drawing.Color.Red Then
                             tc.Style.Remove("color")
-                            tc.ForeColor = Drawing.Color.FromArgb(ffontcolor)
+                            tc.ForeColor = System.Drawing.Color.FromArgb(ffontcolor)
                         End If
                     End If
                     Dim selP As XmlElement = CType(objDOM.SelectSingleNode("root/fill"), XmlElement)
@@ -1726,7 +1726,7 @@ Namespace ESWeb10.ESWeb10
             Dim sheet As ISheet = wb.CreateSheet("sheet1")
             Dim newRow As IRow = sheet.CreateRow(0)
             For i = 0 To cntCol - 1
-                If Not PubWeb.f_itemExists(rs.fieldName(i), sHiddenFldNames, ",") Then
+                If Not pubfunc.f_itemExists(rs.fieldName(i), sHiddenFldNames, ",") Then
                     cell = newRow.CreateCell(colIndex)
                     cell.SetCellValue(rs.fieldName(i))
                     colIndex = colIndex + 1
@@ -1738,7 +1738,7 @@ Namespace ESWeb10.ESWeb10
                 For i = 0 To cntRow - 1
                     newRow = sheet.CreateRow(i + 1)
                     For j = 0 To cntCol - 1
-                        If Not PubWeb.f_itemExists(rs.fieldName(j), sHiddenFldNames, ",") Then
+                        If Not pubfunc.f_itemExists(rs.fieldName(j), sHiddenFldNames, ",") Then
                             cell = newRow.CreateCell(colIndex)
                             Dim o As Object = CType(rs.fields(j, ""), Object)
                             cell.SetCellValue(o.ToString())
@@ -1853,7 +1853,7 @@ Namespace ESWeb10.ESWeb10
             lRsCount = 0
             data.Connect(conn, "", "")
             rs = data.GetData(tab.RtId, tabs, tab.Name, lRsCount, strUrlParam, iPageSize, CurrentPageIndex, userId, sGrpFilter, sFilter, sShowField, likeStr, sOrdByFLd, OrdBy, "", rcIds)
-            hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New ArrayList), strUrlParam, True, 0)
+            hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New colIndex), strUrlParam, True, 0)
             '创建sheet
             sheet = wb.CreateSheet(IIf(tab.Alias <> "", tab.Alias, tab.Name))
 
@@ -1861,7 +1861,7 @@ Namespace ESWeb10.ESWeb10
             newRow = sheet.CreateRow(0)
             cntCol = rs.fieldCount '得到列数
             For i = 0 To cntCol - 1
-                If Not PubWeb.f_itemExists(i, hiddenCols, ",") Then
+                If Not pubfunc.f_itemExists(i, hiddenCols, ",") Then
                     cell = newRow.CreateCell(rowIndex)
                     cell.SetCellValue(rs.fieldName(i))
                     rowIndex = rowIndex + 1
@@ -1881,7 +1881,7 @@ Namespace ESWeb10.ESWeb10
                             rcId &= IIf(rcId = "", "", ",") & rs.fields(j, "")
                         End If
 
-                        If Not PubWeb.f_itemExists(j, hiddenCols, ",") Then
+                        If Not pubfunc.f_itemExists(j, hiddenCols, ",") Then
                             cell = newRow.CreateCell(rowIndex)
                             cellValue = CType(rs.fields(j, ""), Object)
                             cell.SetCellValue(CStr(cellValue))
@@ -1901,7 +1901,7 @@ Namespace ESWeb10.ESWeb10
                 rowIndex = 0
                 tab = tabs.Item(i)
                 rs = data.GetData(tab, lRsCount, strUrlParam, rcId)
-                hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New ArrayList), strUrlParam, True, 0)
+                hiddenCols = ESVbPub.GetHiddenColsNew(rs, (New colIndex), strUrlParam, True, 0)
 
                 '创建sheet
                 sheet = wb.CreateSheet(IIf(tab.Alias <> "", tab.Alias, tab.Name))
@@ -1909,7 +1909,7 @@ Namespace ESWeb10.ESWeb10
                 newRow = sheet.CreateRow(0)
                 cntCol = rs.fieldCount '得到列数
                 For j = 0 To cntCol - 1
-                    If Not PubWeb.f_itemExists(j, hiddenCols, ",") Then
+                    If Not pubfunc.f_itemExists(j, hiddenCols, ",") Then
                         cell = newRow.CreateCell(rowIndex)
                         cell.SetCellValue(rs.fieldName(j))
                         rowIndex = rowIndex + 1
@@ -1922,7 +1922,7 @@ Namespace ESWeb10.ESWeb10
                     For j = 0 To cntRow - 1
                         newRow = sheet.CreateRow(j + 1)
                         For k = 0 To cntCol - 1
-                            If Not PubWeb.f_itemExists(k, hiddenCols, ",") Then
+                            If Not pubfunc.f_itemExists(k, hiddenCols, ",") Then
                                 cell = newRow.CreateCell(rowIndex)
                                 cellValue = CType(rs.fields(k, ""), Object)
                                 cell.SetCellValue(CStr(cellValue))

@@ -81,7 +81,7 @@ Partial Public Class selUser1
         Dim colDepts As New ESDepts
         Try
             ''获取最上级部门
-            colDepts = ESCore3.SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
+            colDepts = SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
             If colDepts.Count = 0 Then
                 Exit Sub
             End If
@@ -91,11 +91,11 @@ Partial Public Class selUser1
                 ' is shown only if it can be reached from that parent through departments in this
                 ' list.
                 If t = 0 Then
-                    sParthash = "T_" & CType(colDepts.Item(t), ESCore3.ESDept).SuperId
+                    sParthash = "T_" & CType(colDepts.Item(t), ESDept).SuperId
                 End If
                 ' Both ids and parent ids get the "T_" prefix so they share one key space. The
                 ' tree node values carry the same prefix.
-                Call buildTree(oHash, "T_" & CType(colDepts.Item(t), ESCore3.ESDept).Id, "T_" & CType(colDepts.Item(t), ESCore3.ESDept).SuperId, CType(colDepts.Item(t), ESCore3.ESDept).Name)
+                Call buildTree(oHash, "T_" & CType(colDepts.Item(t), ESDept).Id, "T_" & CType(colDepts.Item(t), ESDept).SuperId, CType(colDepts.Item(t), ESDept).Name)
             Next
 
             Dim oNode As nodeValue = oHash.Item(sParthash)
@@ -182,14 +182,14 @@ Partial Public Class selUser1
 
     Private Sub SelRole()
         Dim oHash As New Hashtable
-        Dim colRoles As ESCore3.ESRoles
+        Dim colRoles As ESRoles
 
         Try
             ' The department filter is filled before the roles are loaded.
             BuildCboDept()
-            colRoles = ESCore3.SimpleQry.GetRoles(thisConn.m_stateForEsCore3, ViewState("Roles"))
+            colRoles = SimpleQry.GetRoles(thisConn.m_stateForEsCore3, ViewState("Roles"))
             If colRoles.Count = 0 Then Exit Sub
-            Dim objRole As ESCore3.ESRole
+            Dim objRole As ESRole
             Dim newNode As TreeNodeEx
             tvTreeView.Nodes.Clear()
             For i As Integer = 0 To colRoles.Count - 1
@@ -212,18 +212,18 @@ Partial Public Class selUser1
         End Try
     End Sub
     Private Sub BuildCboDept()
-        Dim colDepts As New ESCore3.ESDepts
+        Dim colDepts As New ESDepts
         Dim i As Integer
         Try
-            colDepts = ESCore3.SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
+            colDepts = SimpleQry.GetDeptsById(thisConn.m_stateForEsCore3, ViewState("Depts"))
 
             If colDepts.Count = 0 Then Exit Sub
 
             For i = 0 To colDepts.Count - 1
                 ' Duplicates are checked by display name, so two departments with the same name
                 ' produce one entry.
-                If cboDept.Items.FindByText(CType(colDepts.Item(i), ESCore3.ESDept).Name) Is Nothing Then
-                    cboDept.Items.Add(New ListItem(CType(colDepts.Item(i), ESCore3.ESDept).Name, CType(colDepts.Item(i), ESCore3.ESDept).Id))
+                If cboDept.Items.FindByText(CType(colDepts.Item(i), ESDept).Name) Is Nothing Then
+                    cboDept.Items.Add(New ListItem(CType(colDepts.Item(i), ESDept).Name, CType(colDepts.Item(i), ESDept).Id))
                 End If
 
             Next

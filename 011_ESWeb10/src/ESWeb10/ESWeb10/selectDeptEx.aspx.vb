@@ -5,7 +5,7 @@ Imports WebPubFunc
 Imports ESCalCln10
 Namespace ESWeb10.ESWeb10
 Partial Public Class sysSelectDepts
-    Inherits ESBasePage.ESBasePage
+    Inherits ESBasePage
     Private m_bNoMulti As Boolean = True
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
@@ -203,7 +203,7 @@ Partial Public Class sysSelectDepts
                     txtDept.Value = node.Text
                 Else
                     node.Checked = True
-                    PubWeb.f_appItemToList(node.Text, txtDept.Value, ",", True)
+                    pubfunc.f_appItemToList(node.Text, txtDept.Value, ",", True)
 
                 End If
 

@@ -4,7 +4,7 @@ Imports System.Web.UI
 
 Namespace ESWeb10.ESWeb10
 Public Class sysUser
-    Inherits ESWeb.ESBasePage
+    Inherits ESBasePage
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If IsPostBack = False Then
@@ -103,14 +103,14 @@ Public Class sysUser
         selUser.Disabled = Not rdoPerson.Checked
     End Sub
     Private Sub BuildRoles()
-        Dim oRoles As New ESCore3.ESRoles
-        Dim oRole As ESCore3.ESRole
+        Dim oRoles As New ESRoles
+        Dim oRole As ESRole
         Dim i As Integer
         Dim oRow As DataRow
         Dim oDt As New DataTable
         Dim oDv As DataView
         Dim oListItem As ListItem
-        Dim repo As New ESCore3.ESRoleRepo
+        Dim repo As New ESRoleRepo
 
         Try
             repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -181,11 +181,11 @@ nextLoop:
         End If
     End Sub
     Private Sub BuildSuperUsers()
-        Dim oUsers As New ESCore3.ESUsers
-        Dim oUser As ESCore3.ESUser
+        Dim oUsers As New ESUsers
+        Dim oUser As ESUser
         Dim oListItem As ListItem
         Dim i, userId As Integer
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
 
         Try
             If ViewState("userId") = "" Then
@@ -229,10 +229,10 @@ nextLoop:
         End Try
     End Sub
     Private Sub showData()
-        Dim oUser As New ESCore3.ESUser
-        Dim oHome As New ESCore3.ESHome
-        Dim oHomeRepo As New ESCore3.ESHomeRepo
-        Dim repo As New ESCore3.ESUserRepo
+        Dim oUser As New ESUser
+        Dim oHome As New ESHome
+        Dim oHomeRepo As New ESHomeRepo
+        Dim repo As New ESUserRepo
         Dim isBuiltInUser As Boolean = False
 
         Try
@@ -337,11 +337,11 @@ nextLoop:
             oHome = Nothing
         End Try
     End Sub
-    Private Sub showSuperInfo(ByVal oUser As ESCore3.ESUser)
+    Private Sub showSuperInfo(ByVal oUser As ESUser)
         Dim userId As Integer
-        Dim mgrType As ESCore3.CESEnum_MgrType
+        Dim mgrType As CESEnum_MgrType
         Dim i As Integer
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
 
         repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
 
@@ -353,13 +353,13 @@ nextLoop:
         mgrType = oUser.UserMgr.MgrType
         userId = oUser.UserMgr.MgrId
 
-        If (oUser.UserMgr.MgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_SUPER) Then
+        If (oUser.UserMgr.MgrType = CESEnum_MgrType.ROLE_MGR_TYPE_SUPER) Then
             rdoSuperRole.Checked = True
 
-        ElseIf (oUser.UserMgr.MgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER) Then
+        ElseIf (oUser.UserMgr.MgrType = CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER) Then
             rdoNoSuper.Checked = True
 
-        ElseIf (oUser.UserMgr.MgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE) Then
+        ElseIf (oUser.UserMgr.MgrType = CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE) Then
             rdoThisRole.Checked = True
 
             For i = 0 To selRole.Items.Count - 1
@@ -370,8 +370,8 @@ nextLoop:
                 End If
             Next
 
-            Dim oDept As New ESCore3.ESDept
-            Dim repoDept As New ESCore3.ESDeptRepo
+            Dim oDept As New ESDept
+            Dim repoDept As New ESDeptRepo
 
             Try
                 repoDept.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -389,7 +389,7 @@ nextLoop:
             End Try
 
             hidSuperDeptId.Value = oUser.UserMgr.DeptId
-        ElseIf mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_USER Then
+        ElseIf mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_USER Then
             rdoPerson.Checked = True
 
             For i = 0 To selUser.Items.Count - 1
@@ -403,10 +403,10 @@ nextLoop:
 
         superState()
     End Sub
-    Private Sub showRoleInfo(ByVal oUser As ESCore3.ESUser, ByVal isBuiltInUser As Boolean)
+    Private Sub showRoleInfo(ByVal oUser As ESUser, ByVal isBuiltInUser As Boolean)
         Dim i As Integer
         Dim userRolesStr As String = ","
-        Dim repo As New ESCore3.ESUserRepo
+        Dim repo As New ESUserRepo
 
         Try
             repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -438,10 +438,10 @@ nextLoop:
         End Try
     End Sub
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOk.Click
-        Dim userRepo As New ESCore3.ESUserRepo
-        Dim deptRepo As New ESCore3.ESDeptRepo
-        Dim oUser As New ESCore3.ESUser
-        Dim oDept As New ESCore3.ESDept
+        Dim userRepo As New ESUserRepo
+        Dim deptRepo As New ESDeptRepo
+        Dim oUser As New ESUser
+        Dim oDept As New ESDept
         Dim errDesc As String
         Dim sMsg As String
 
@@ -529,15 +529,15 @@ nextLoop:
                 Exit Sub
             End If
 
-            Dim oRoles As New ESCore3.ESUserRoles
-            Dim oUserRole As ESCore3.ESUserRole
+            Dim oRoles As New ESUserRoles
+            Dim oUserRole As ESUserRole
             Dim i As Integer
             Dim id As Integer = 0
 
             Try
                 For i = 0 To grd.Items.Count - 1
                     If CType(grd.Items(i).Cells(0).Controls(1), HtmlInputCheckBox).Checked Then
-                        oUserRole = New ESCore3.ESUserRole
+                        oUserRole = New ESUserRole
                         With oUserRole
                             .UserId = oUser.Id
                             .RoleId = grd.Items(i).Cells(1).Text
@@ -622,7 +622,7 @@ nextLoop:
 
         Return True
     End Function
-    Private Function checkOtpAuth(ByRef oUser As ESCore3.ESUser, ByRef sMsg As String) As Boolean
+    Private Function checkOtpAuth(ByRef oUser As ESUser, ByRef sMsg As String) As Boolean
         Dim bUnbind As Boolean
         Dim bBind As Boolean
         Dim oOtpAuth
@@ -690,19 +690,19 @@ nextLoop:
             oOtpAuth = Nothing
         End Try
     End Function
-    Private Function setSuper(ByRef oUser As ESCore3.ESUser) As Boolean
-        Dim mgrType As ESCore3.CESEnum_MgrType
+    Private Function setSuper(ByRef oUser As ESUser) As Boolean
+        Dim mgrType As CESEnum_MgrType
         Dim roleId As Integer = 0
         Dim deptId As Integer = 0
         Dim userId As Integer = 0
 
         Try
             If rdoSuperRole.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_SUPER
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_SUPER
             ElseIf rdoNoSuper.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_NOSUPER
             ElseIf rdoThisRole.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_THISROLE
                 roleId = selRole.Items.Item(selRole.SelectedIndex).Value
 
                 If hidSuperDeptId.Value = "" Then
@@ -711,7 +711,7 @@ nextLoop:
                     deptId = hidSuperDeptId.Value
                 End If
             ElseIf rdoPerson.Checked Then
-                mgrType = ESCore3.CESEnum_MgrType.ROLE_MGR_TYPE_USER
+                mgrType = CESEnum_MgrType.ROLE_MGR_TYPE_USER
                 userId = selUser.Items.Item(selUser.SelectedIndex).Value
             End If
 
@@ -733,8 +733,8 @@ nextLoop:
         ViewState("pwdSet") = True
     End Sub
     Protected Sub showRoleDep()
-        Dim oUser As New ESCore3.ESUser
-        Dim repo As New ESCore3.ESUserRepo
+        Dim oUser As New ESUser
+        Dim repo As New ESUserRepo
         Dim i, j As Integer
 
         Try

@@ -5,14 +5,14 @@ Imports ESCal.Define
 Imports ES.Data.Models
 Imports GardaLia.GardaLia.inc
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Public Class popupSign
     Inherits ESBasePage
 
     ''' <summary>
     ''' Fields from here to the region end are never read by the code shown on this page.
     ''' </summary>
-    Private thisBookData As ESCal.Define.BookData
+    Private thisBookData As BookData
     Private mhBookDatas As System.Collections.Hashtable
     Private moArrv As System.Collections.ArrayList
 
@@ -85,12 +85,12 @@ Public Class popupSign
 
             ' The keys are "T" plus the table id and "F" plus the "id" query value, for example T3
             ' and F12; only the first standard entry decides the sign pad.
-            mbUseSignPad = m_oBaseBook.EsTables.Item("T" & nTid).Fields.Item("F" & msRtfId).FldStdList(0).FldSign.UseSignPad()
+            mbUseSignPad = m_oBaseBook.EsTables.Item("T" & nTid).Fields.Item("F" & msRtfId).FldStdList(0).FldSign.UseSignPad
 
             Dim repo As New ESSignatureRepo()
             Dim signs As New ESSignatures()
             repo.Connect(thisConn.m_stateForEsCore3, "", "")
-            signs = repo.GetUserSign(sUserId)
+            signs = repo.GetUserSign(CInt(sUserId))
 
             Dim s As sign
             Dim list As New System.Collections.ArrayList()

@@ -4,11 +4,11 @@ Imports System.Web.UI.WebControls
 Imports ESCal.Define
 Imports GardaLia.GardaLia.inc
 
-Namespace GardaLia.GardaLia
+Namespace ESWeb10.ESWeb10
 Public Class popupTree
     Inherits ESBasePage
 
-    Private thisBookData As ESCal.Define.BookData
+    Private thisBookData As BookData
     Private thisBook As BookProp '20061128
     Private mhBookDatas As System.Collections.Hashtable
     Private moArrv As System.Collections.ArrayList
@@ -257,9 +257,9 @@ Public Class popupTree
         Dim v1 As String = oNodeV.v.Trim.Replace(vbCr, "").Replace(vbLf, "")
         Dim node As New TreeNode
         If m_iRetKeyOrVal = 1 Then
-            bSelected = PubWeb.f_itemExists(oNodeV.k, msValue, m_sSplitChar)
+            bSelected = pubfunc.f_itemExists(oNodeV.k, msValue, m_sSplitChar)
         Else
-            bSelected = PubWeb.f_itemExists(v1, msValue, m_sSplitChar)
+            bSelected = pubfunc.f_itemExists(v1, msValue, m_sSplitChar)
         End If
         With node
             .Text = v1

@@ -7,15 +7,22 @@ Imports ESCal3.ESCls3
 Imports ESCal3.ESCal3
 
 Namespace ESWeb10.ESWeb10
-    Public Class ESDebug
+    Partial Public Class ESDebug
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public msMsg As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public m_sb As StringBuilder
+#End If
         Sub New()
             m_sb = New StringBuilder
         End Sub
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Clear()
             m_sb = New StringBuilder
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub Append(ByVal s As String, Optional ByVal isEnd As Boolean = false, Optional ByVal NewLine As Boolean = True)
             m_sb.Append(s)
             ' Milliseconds are padded to three digits, so 7 ms gives "007". The line ends with s
@@ -30,18 +37,22 @@ Namespace ESWeb10.ESWeb10
                 m_sb.Append(vbNewLine)
             End If
         End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function Message() As String
             Message = m_sb.ToString
         End Function
+#End If
     End Class
 
-    Public Class ESFormat
+    Partial Public Class ESFormat
         Private m_htFmt As Hashtable
 
         ''' <summary>
         ''' Each child element may list several ids separated by commas. Every id maps to that
         ''' element. A later element naming the same id replaces the earlier one.
         ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub New(ByVal stsRoot As XmlElement)
             m_htFmt = New Hashtable
             m_htFmt.Clear()
@@ -69,12 +80,17 @@ Namespace ESWeb10.ESWeb10
                 Next
             End If
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal sFldId As String, ByRef sV As String, ByRef sTxt As String)
         End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub getValByStyle(ByVal tpRoot As XmlElement, ByVal sh As Integer, ByVal r As Long, ByVal c As Long, ByRef sV As String, ByRef sTxt As String)
         End Sub
+#End If
 
         ''' <summary>
         ''' Returns 0 when the id is unknown or its element lacks the attribute. A non-numeric

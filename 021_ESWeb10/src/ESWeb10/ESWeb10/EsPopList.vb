@@ -15,12 +15,14 @@ Namespace ESWeb10.ESWeb10
 ''' Serves the pick list of one target cell. InitStd must run before the list is read. GetGrpData
 ''' fills m_grpFldIdx and m_grpData, which the filter building reads later.
 ''' </summary>
-Public Class EsPopList
+Partial Public Class EsPopList
 
 #Region "列表单元格弹出列表"
 	'依据RtFieldId和Pos(字段排列和位移)获得封装相关信息的目标单元格的数据有效性列表的弹出列表的数据
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Public m_err As New CesError
+#End If
 
 	Dim m_conn As connInfo
 	Dim m_thisBook As BookProp
@@ -28,7 +30,7 @@ Public Class EsPopList
 
 	Dim m_arrV As ArrayList  '变化Id记录数组
 	Dim m_stdName As String  '处理的标准名称
-	Dim m_stdList As ESBase.ESStdList
+	Dim m_stdList As ESStdList
 	Dim m_stdListRepo As New ESStdListRepo
 	Dim m_stdTreeRepo As New ESStdTreeRepo
 	Dim m_res As System.Resources.ResourceManager = Global.ESWeb10.Resources.res.ResourceManager
@@ -45,8 +47,8 @@ Public Class EsPopList
 
 	Private m_row As Integer, m_col As Integer
 	Private m_tpDoc As New XmlDocument
-	Private m_tpRoot As Xml.XmlElement  '当前Tp的Xml信息中，处理视图的表元素的根节点，如为主表是它本身，如果是子表，是那个parent节点
-	Private m_filterDoc As New Xml.XmlDocument
+	Private m_tpRoot As System.Xml.XmlElement  '当前Tp的Xml信息中，处理视图的表元素的根节点，如为主表是它本身，如果是子表，是那个parent节点
+	Private m_filterDoc As New System.Xml.XmlDocument
 	Private m_tpXmlFlow As String = ""
 	Private m_tpXmlSelf As String = ""
 	Private m_filterSpec As String = ""
@@ -54,6 +56,7 @@ Public Class EsPopList
 	Private m_fldId As Integer
 
 	Private m_extFilter As String = "" '过滤列表的过滤条件，从InitForCase方法获得，只服务于条件类型的列表行分类要求！！
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Public Sub New(ByVal conn As connInfo, ByVal hasKK As Boolean, ByVal paraThisBook As BookProp)
 		m_conn = conn
 		m_thisBook = paraThisBook
@@ -62,15 +65,21 @@ Public Class EsPopList
 		m_stdListRepo.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
 		m_stdTreeRepo.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
 	End Sub
+#End If
 	'为列表事件的处理构建相关参数，这些参数是一次性赋予的
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub SetTpXml(ByVal tpXml As Byte())
 		Dim sTpXml As String = PubWeb.Decrypt(tpXml, PubWeb.esSec_op.Tpxml)
 		m_tpDoc.LoadXml(sTpXml)
 		m_tpRoot = m_tpDoc.DocumentElement
 	End Sub
-	Sub SetTpRoot(ByVal xml As Xml.XmlElement)
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+	Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
 		m_tpRoot = xml
 	End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub InitForCase(ByVal arrV As ArrayList, ByVal r As Integer, ByVal c As Integer, ByVal filter As String)
 		' Without KK the call is ignored, so earlier row, column and filter values stay.
 		If m_hasKK = False Then Exit Sub
@@ -83,7 +92,9 @@ Public Class EsPopList
 			m_extFilter = filter
 		End If
 	End Sub
+#End If
 	'根据目标单元格的字段Id和位移的参数，初始化相关引用参数
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Sub InitFldWithId(ByVal tabs As ESRtTables, ByVal tId As Integer, ByVal fId As Integer, ByVal pos As Integer, ByVal xlTabs As xlTables)
 		m_rtTables = tabs
 		m_rtTable = m_rtTables("t" & tId)
@@ -105,6 +116,7 @@ Public Class EsPopList
 			m_col += pos
 		End If
 	End Sub
+#End If
 	''' <summary>
 	''' Once loaded, m_stdList is kept, so a later m_stdName does not reload it.
 	''' </summary>
@@ -194,7 +206,7 @@ Public Class EsPopList
 			fDict.Add(listFld.FldId.ToString, ptr)
 
 			If listFld.BaseType = 6 Then
-				PubWeb.f_appItemToList(CStr(ptr + 1), fnFlds, "*", True) '见f_Sqlselect的注释
+				pubfunc.f_appItemToList(CStr(ptr + 1), fnFlds, "*", True) '见f_Sqlselect的注释
 			End If
 			listFld = Nothing
 		Next
@@ -218,7 +230,7 @@ Public Class EsPopList
 				Continue For
 			End If
 
-			PubWeb.f_appItemToList(retFldId, m_retFlds, "*", True)
+			pubfunc.f_appItemToList(retFldId, m_retFlds, "*", True)
 
 			skl = New Hashtable
 			skl.Add("fIdx", fDict(item.ToString))
@@ -322,10 +334,10 @@ Public Class EsPopList
 	''' the load goes on.
 	''' </summary>
 	Private Sub LoadTreeData(ByVal dgId As Integer)
-		Dim params As ES.CLDBCommon.cESParams = New ES.CLDBCommon.cESParams
+		Dim params As cESParams = New cESParams
 		Dim tmpDB As CLDBCommon.IDBAccessor
 		Dim rsTree As CLDBCommon.IESRecordset
-		Dim treeStd As ESBase.ESStdTree
+		Dim treeStd As ESStdTree
 		Dim recCount As Integer
 
 		treeStd = m_stdTreeRepo.GetOne(dgId)
@@ -367,11 +379,11 @@ Public Class EsPopList
 	''' empty field spec falls back to the standard's own specs and returns before any filter Xml is
 	''' built.
 	''' </summary>
-	Private Function GetFilterSpec(ByRef rtTabs As ESBase.ESRtTables, ByRef filterSpec As String, Optional ByRef strExpSpec As String = "") As Boolean
+	Private Function GetFilterSpec(ByRef rtTabs As ESRtTables, ByRef filterSpec As String, Optional ByRef strExpSpec As String = "") As Boolean
 		If EnsureStdList() = False Then Return False
 
 		'基本逻辑：如果条件没有定义或者标准不接受服务器的过滤定义(DotNetSP)，则使用客户端的定义
-		Dim rtFld As ESBase.ESRtField = m_rtField
+		Dim rtFld As ESRtField = m_rtField
 		Dim fldStd As ESRtFldStd
 		If m_rtField.StdType = ESBase.ESCONST.g_CJ_StdType Then
 			For Each fldStd In m_rtField.FldStdList
@@ -409,11 +421,11 @@ Public Class EsPopList
 	''' </summary>
 	Private Sub BuildFilterXml()
 		Dim arrFs, filterV
-		Dim tmpTLNode, tmpFLNode, tmpFLFNode, valNode As Xml.XmlElement
+		Dim tmpTLNode, tmpFLNode, tmpFLFNode, valNode As System.Xml.XmlElement
 		Dim ptr As Integer
-		Dim listRoot As Xml.XmlElement = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_LIST)
+		Dim listRoot As System.Xml.XmlElement = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_LIST)
 
-		Dim domain As Xml.XmlElement = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & Me.m_fldId & "']"), Xml.XmlElement)
+		Dim domain As System.Xml.XmlElement = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & Me.m_fldId & "']"), System.Xml.XmlElement)
 		Dim isGrp As Boolean
 		If domain.Attributes.GetNamedItem(ESCONST.g_EO_Xml_ELName_fList_Filter_FilterOnLine) IsNot Nothing Then
 			Dim filterOnLine As String
@@ -424,14 +436,14 @@ Public Class EsPopList
 				filterV = Split(m_extFilter, "|") '目前仅允许外部过滤定义中只有一个标准！！！
 
 				Dim fldName As String
-				Dim listElItm As Xml.XmlElement
+				Dim listElItm As System.Xml.XmlElement
 				Dim treeParams As String
 
 				For ptr = 0 To UBound(arrFs)
 					fldName = CStr(arrFs(ptr))
-					tmpTLNode = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & fldName & "']"), Xml.XmlElement)
+					tmpTLNode = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & fldName & "']"), System.Xml.XmlElement)
 
-					listElItm = CType(tmpTLNode.ParentNode, Xml.XmlElement)
+					listElItm = CType(tmpTLNode.ParentNode, System.Xml.XmlElement)
 					isGrp = (listElItm.GetAttribute(ESCONST.g_EO_Xml_ELName_Type) = 4)
 
 					Dim listFid As String '该参数含义：根据当前列表所在的表信息计算的定义的筛选条件
@@ -439,7 +451,7 @@ Public Class EsPopList
 
 					' A second source field with the same list_fid reuses the existing fld node,
 					' so their values collect under one node.
-					tmpFLNode = CType(listRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & listFid & "']"), Xml.XmlElement) '表定义的Fld节点
+					tmpFLNode = CType(listRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & listFid & "']"), System.Xml.XmlElement) '表定义的Fld节点
 					If tmpFLNode Is Nothing Then
 						tmpFLNode = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_E_fld)
 						listRoot.AppendChild(tmpFLNode)
@@ -456,7 +468,7 @@ Public Class EsPopList
 							tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_ListType, 1)
 						End If
 					Else
-						tmpFLFNode = CType(tmpFLNode.ChildNodes(0), Xml.XmlElement)
+						tmpFLFNode = CType(tmpFLNode.ChildNodes(0), System.Xml.XmlElement)
 					End If
 
 					If IsArray(filterV) Then
@@ -480,7 +492,7 @@ Public Class EsPopList
 									tmpFLNode.AppendChild(tmpFLFNode)
 									tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_Type, CStr(i + 1))
 								Else
-									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), Xml.XmlElement)
+									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), System.Xml.XmlElement)
 								End If
 							End If
 
@@ -557,8 +569,8 @@ Public Class EsPopList
 			' hiddenIdx gets zero-based column positions, matched by field name, appended to
 			' whatever the caller passed in.
 			For i = 0 To rsList.fieldCount - 1
-				If PubWeb.f_itemExists(rsList.fieldName(i), hiddenFlds) = True Then
-					PubWeb.f_appItemToList(CStr(i), hiddenIdx, "*", True)
+				If pubfunc.f_itemExists(rsList.fieldName(i), hiddenFlds) = True Then
+					pubfunc.f_appItemToList(CStr(i), hiddenIdx, "*", True)
 				End If
 			Next
 			If m_stdListRepo.ErrNumber <> 0 Then
@@ -623,9 +635,9 @@ Public Class EsPopList
 			If m_tpXmlSelf = "" Then
 				c = m_tpXmlFlow '跑状态迁移处理流程时，使用它
 			Else
-				Dim tmpDoc As New Xml.XmlDocument
-				Dim selfRoot As Xml.XmlElement, flowRoot As Xml.XmlElement
-				Dim lastNode As Xml.XmlNode
+				Dim tmpDoc As New System.Xml.XmlDocument
+				Dim selfRoot As System.Xml.XmlElement, flowRoot As System.Xml.XmlElement
+				Dim lastNode As System.Xml.XmlNode
 
 				tmpDoc.LoadXml(m_tpXmlSelf)
 				selfRoot = tmpDoc.DocumentElement
@@ -650,6 +662,7 @@ Public Class EsPopList
 	''' <summary>
 	''' Returns the hidden field names. Any exception returns the names collected so far.
 	''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Public Function GetHiddenFlds() As String
 		Dim i As Integer
 		Dim s As String = ""
@@ -669,7 +682,7 @@ Public Class EsPopList
 			For i = 0 To m_stdList.CountListFld - 1
 				fld = m_stdList.ListFld(i)
 				If fld.Hidden = True Then
-					PubWeb.f_appItemToList(fld.FldName, s)
+					pubfunc.f_appItemToList(fld.FldName, s)
 				End If
 			Next
 		Catch ex As Exception
@@ -678,6 +691,7 @@ Public Class EsPopList
 
 		Return s
 	End Function
+#End If
 	'将结合了列表表达式、标准过滤和客户端临时过滤的条件公式信息转换为结构化的数据结构，准备生成sql语句
 	Private Sub BuildFilterCond(ByVal strFilter As String)
 		Dim arrI() As String
@@ -771,9 +785,9 @@ BuildCond:
 			If strFilterV = m_grpData(2, ptr) Then
 				children.Add(m_grpData(0, ptr))
 				If byCode = True Then
-					PubWeb.f_appItemToList(CStr(m_grpData(1, ptr)), sStr)
+					pubfunc.f_appItemToList(CStr(m_grpData(1, ptr)), sStr)
 				Else
-					PubWeb.f_appItemToList(CStr(m_grpData(0, ptr)), sStr)
+					pubfunc.f_appItemToList(CStr(m_grpData(0, ptr)), sStr)
 				End If
 			End If
 		Next

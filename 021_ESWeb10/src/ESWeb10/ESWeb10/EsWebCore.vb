@@ -12,12 +12,15 @@ Imports System.Web.UI
 Imports ES.Web.Util
 
 Namespace ESWeb10.ESWeb10
-Public Class EsWebCore
+Partial Public Class EsWebCore
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Const cstRegKey As String = "SOFTWARE\Cynoren\ES2016"
+#End If
     ''' <summary>
     ''' Returns "" when the key under HKLM is missing or reading throws. The key is opened
     ''' read-only.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetReg(ByVal name As String) As String
         Dim regValue As String = ""
         Try
@@ -33,6 +36,8 @@ Public Class EsWebCore
         End Try
         Return regValue
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function Login(ByRef thisConn As connInfo, ByVal session As System.Web.SessionState.HttpSessionState, _
                                     ByVal httpServer As HttpServerUtility, _
                                     ByRef errDesc As String, _
@@ -42,15 +47,15 @@ Public Class EsWebCore
                                     Optional ByVal esServerName As String = "", _
                                     Optional ByVal db As String = "", _
                                     Optional ByVal verCode As String = "", _
-                                    Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.eLET_NoErr) As Boolean
+                                    Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.kLoginNoError) As Boolean
 
         Dim thisRm As ResourceManager = res.ResourceManager
         Try
             Dim RepoUser As ESCal.ESUserConnRepo = New ESUserConnRepo
-            Dim ApplyConnInfo As ESCal3.CESTypeConnApplyInfo = New ESCal3.CESTypeConnApplyInfo()
-            Dim GetConnRet As ESCal3.CESTypeConnRet = New ESCal3.CESTypeConnRet()
+            Dim ApplyConnInfo As CESTypeConnApplyInfo = New CESTypeConnApplyInfo()
+            Dim GetConnRet As CESTypeConnRet = New CESTypeConnRet()
             Dim appNo As CESEnum_AppNo = CESEnum_AppNo.eAPP_WEB
-            Dim csState As ESCal3.CESTypeConnState
+            Dim csState As CESTypeConnState
 
 
             ApplyConnInfo.AppNo = appNo 'Web端
@@ -107,7 +112,9 @@ Public Class EsWebCore
         End Try
         Return True
     End Function
+#End If
     '登录成功后的初始化
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub AfterLogin(ByRef thisConn As connInfo, ByVal addLog As Boolean, _
         ByVal session As System.Web.SessionState.HttpSessionState, Optional ByVal path As String = "", Optional ByVal getLoginOtherInfo As Boolean = True)
 
@@ -173,7 +180,9 @@ Public Class EsWebCore
         ' initialising, apart from the feature check above.
         session(cstSessionName_esP) = thisConn
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub logout(ByVal session As System.Web.SessionState.HttpSessionState)
         ' With no connection in session there is nothing to sign out.
         If session(cstSessionName_esP) Is Nothing Then Exit Sub
@@ -216,11 +225,13 @@ Public Class EsWebCore
         ' Reached even after a swallowed error, so the connection entry is cleared.
         session(cstSessionName_esP) = Nothing
     End Sub
+#End If
 
     '签入操作：1)上次登记了checkout的，要自动checkin 2)清除该pp的当前状态
     ''' <summary>
     ''' 签入
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInBook(ByRef thisConn As connInfo, ByRef thisBook As BookProp, Optional ByVal removeBookFromSession As Boolean = True)
 
         '如果 thisBook 有checkout的工作记录，自动checkin
@@ -277,6 +288,7 @@ Public Class EsWebCore
             thisConn.localDba.CommitTrans()
         End Try
     End Sub
+#End If
 
     Private Shared Sub ClearFieldLocks(ByVal lockNames As String, ByVal kk As String, ByRef dba As IDBAccessor)
         If Len(lockNames) = 0 Then Exit Sub
@@ -293,6 +305,7 @@ Public Class EsWebCore
         Next
     End Sub
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub TerminateSession(ByRef thisConn As connInfo)
         If thisConn.m_stateForEsCore3.loginInfo.sesId Is Nothing Then Exit Sub
         Try
@@ -312,9 +325,13 @@ Public Class EsWebCore
         ' Runs even when ending the session failed, because errors above are swallowed.
         System.GC.Collect()
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SaveBookToSession(ByRef page As Page, ByRef paraBaseBook As BaseBook)
         Call SaveBookToSession(page.Session, paraBaseBook)
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SaveBookToSession(ByRef session As System.Web.SessionState.HttpSessionState, ByRef moBaseBook As BaseBook)
         Dim hBookData As Hashtable = CType(session(cstSessionName_esBookHash), Hashtable)
 
@@ -340,11 +357,13 @@ Public Class EsWebCore
 
 
     End Sub
+#End If
     ''' <summary>
     ''' 根据stdId设置stdInfo
     ''' </summary>
-    Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESCal.ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESCal.ESRtFldStd
-        Dim rtSt As ESCal.ESRtFldStd
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+    Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESRtFldStd
+        Dim rtSt As ESRtFldStd
         If stdType = CESEnum_StdType.eESStdId Then
             rtSt = f.FldStdList.ItemById(stdNameOrId)
         Else
@@ -354,11 +373,13 @@ Public Class EsWebCore
         End If
         Return rtSt
     End Function
+#End If
     ''' <summary>
     ''' 根据stdId设置stdInfo
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SetFldStdInfoOnDynamic(ByVal f As xlField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType)
-        Dim rtSt As ESCal.ESRtFldStd
+        Dim rtSt As ESRtFldStd
         Dim i As Integer
         If stdType = CESEnum_StdType.eESStdId Then
             For i = 0 To f.m_oFldStdList.Count - 1
@@ -390,16 +411,20 @@ KeepSt:
             f.ListFill = .ListFill
         End With
     End Sub
+#End If
     ''' <summary>
     ''' 签入所有更新过程中解决的表单
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInAtLeave(ByVal page As Page, ByVal bookKey As String, Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False)
         checkInAtLeave(page.Session, bookKey, removeBookDataFromSession, isLastKK)
     End Sub
+#End If
 
     ''' <summary>
     ''' 签入所有更新过程中解决的表单
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub checkInAtLeave(ByVal session As System.Web.SessionState.HttpSessionState, ByVal bookKey As String, Optional ByVal removeBookDataFromSession As Boolean = True, Optional ByVal isLastKK As Boolean = False)
         '1.有连接
         If session(cstSessionName_esP) Is Nothing Then Exit Sub
@@ -422,10 +447,14 @@ KeepSt:
         End If
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub DoRemoveBookDataFromSession(ByVal page As Page, ByRef hBookDatas As Hashtable, ByVal bookKey As String)
         DoRemoveBookDataFromSession(page.Session, hBookDatas, bookKey)
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub DoRemoveBookDataFromSession(ByVal session As System.Web.SessionState.HttpSessionState, ByRef hBookDatas As Hashtable, ByVal bookKey As String)
         hBookDatas.Remove(bookKey)
         ' When the table becomes empty, the session entry is not rewritten and keeps the object it
@@ -435,6 +464,8 @@ KeepSt:
         Exit Sub
 KeepHash:
     End Sub
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function DealWis(ByVal thisConn As connInfo, ByVal wiIds As String, ByVal data As String, ByVal rtId As String, ByVal rcIds As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
         Dim thisWis As cESM = New cESM
         Try
@@ -465,6 +496,8 @@ KeepHash:
         End Try
         Return True
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function BackWis(ByVal thisConn As connInfo, ByVal wiIds As String, ByVal data As String, ByVal rtId As String, ByVal rcIds As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
         Dim thisWis As cESM = New cESM
         Try
@@ -492,21 +525,27 @@ KeepHash:
         End Try
         Return True
     End Function
+#End If
     ''' <summary>
     ''' No error handling here, so connection or check-out exceptions reach the caller.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function BatchCheckout(ByVal thisConn As connInfo, ByRef rcIds As String, ByRef wiIds As String) As Boolean
         Dim thisWis As cESM = New cESM
         thisWis.Connect(thisConn.m_stateForEsCore3)
         Return thisWis.CheckOut(rcIds, wiIds)
     End Function
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function BatchCheckIn(ByVal thisConn As connInfo, ByVal rcIds As String, ByVal wiIds As String) As Boolean
         Dim thisWis As cESM = New cESM
         thisWis.Connect(thisConn.m_stateForEsCore3, "", "")
         ' Uses the same check-in flags as checkInBook.
         Return thisWis.CheckIn(rcIds, wiIds, False, True)
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function GetDropdown(ByVal thisConn As connInfo, ByVal stdId As Integer) As ArrayList
         Dim values As ArrayList = New ArrayList
         Dim stddd As ESCal.ESStdDropdown = New ESCal.ESStdDropdown
@@ -524,10 +563,12 @@ KeepHash:
         End While
         Return values
     End Function
+#End If
 
     ''' <summary>
     ''' 删除case
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function DeleteCase(ByVal thisConn As connInfo, ByVal rcId As String, ByVal rtId As String, ByVal mRm As ResourceManager, _
                                       ByRef sDesc As String, ByRef errNum As Integer, ByRef errDesc As String) As Boolean
         ' The passed resource manager is always replaced, so the caller's value has no effect.
@@ -567,7 +608,9 @@ KeepHash:
         End If
         Return True
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function Undo(ByVal thisConn As connInfo, ByVal wiId As String, ByRef errNum As Integer, ByRef errDesc As String, ByVal rcId As String) As Boolean
         Dim thisWis As cESM = New cESM
         Dim thisRm As ResourceManager = res.ResourceManager
@@ -602,6 +645,7 @@ KeepHash:
         End If
         Return True
     End Function
+#End If
 
 End Class
 End Namespace

@@ -3,7 +3,7 @@ Namespace ESWeb10.ESWeb10
 ''' <summary>
 ''' [摘　要] 定义JSON数据操作相关的一组方法和结构的定义。
 ''' </summary>
-Public Class JsonTools
+Partial Public Class JsonTools
 
 #Region "XML与JSON数据格式互换 - 专门用于SQLXML网关产生的数据， 转换为前端可用的JSON数据"
 
@@ -15,21 +15,22 @@ Public Class JsonTools
     ''' <history>
     ''' 2015-04-30 重构
     ''' </history>
-    Public Shared Function Xml2Json(ByVal node As Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
-        Dim attrColl As Xml.XmlAttributeCollection = node.Attributes
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+    Public Shared Function Xml2Json(ByVal node As System.Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
+        Dim attrColl As System.Xml.XmlAttributeCollection = node.Attributes
         Dim arrNodeEnum As IEnumerator
         Dim arrAttrEnum As IEnumerator = attrColl.GetEnumerator
         Dim sb As New System.Text.StringBuilder
         Dim attrName As String
         Dim attrValue As String
-        Dim nodes As Xml.XmlNodeList
+        Dim nodes As System.Xml.XmlNodeList
         Dim i As Integer
         Dim sbChild As System.Text.StringBuilder
         Dim temp As String
 
         While arrAttrEnum.MoveNext
-            attrName = CType(arrAttrEnum.Current, Xml.XmlAttribute).Name
-            attrValue = CType(arrAttrEnum.Current, Xml.XmlAttribute).Value
+            attrName = CType(arrAttrEnum.Current, System.Xml.XmlAttribute).Name
+            attrValue = CType(arrAttrEnum.Current, System.Xml.XmlAttribute).Value
             'CData标记转换为JSON不支持的字符
             If needESC Then
                 attrValue = attrValue.Replace("<![CDATA[", "\[<\[")
@@ -56,8 +57,8 @@ Public Class JsonTools
             While arrNodeEnum.MoveNext
                 If sbChild.Length > 0 Then sbChild.Append(",")
 
-                If TypeOf arrNodeEnum.Current Is Xml.XmlText Then
-                    temp = CType(arrNodeEnum.Current, Xml.XmlText).Data
+                If TypeOf arrNodeEnum.Current Is System.Xml.XmlText Then
+                    temp = CType(arrNodeEnum.Current, System.Xml.XmlText).Data
                     'CData标记转换为JSON不支持的字符
                     If needESC Then
                         temp = temp.Replace("<![CDATA[", "\[<\[")
@@ -68,7 +69,7 @@ Public Class JsonTools
                     sbChild.Append("{""TXT"":""").Append(temp).Append("""}")
                 Else
                     ' Any child that is not XmlText must be an XmlElement, or this cast throws.
-                    sbChild.Append(Xml2Json(DirectCast(arrNodeEnum.Current, Xml.XmlElement), needESC))
+                    sbChild.Append(Xml2Json(DirectCast(arrNodeEnum.Current, System.Xml.XmlElement), needESC))
                 End If
             End While
 
@@ -89,7 +90,9 @@ Public Class JsonTools
         sb.Append("}")
         Return sb.ToString()
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function toJson(ByVal arr As Object, Optional ByVal needESC As Boolean = True) As String
         Dim typeName As String = arr.GetType.Name.ToLower
         Dim num As Boolean
@@ -169,6 +172,7 @@ Public Class JsonTools
         End If
         Return sb.ToString
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 将传入的字符串转换成JSON标准格式， 并根据需要加上CDATA标记
@@ -194,6 +198,7 @@ Public Class JsonTools
     ''' [摘  要] 将传入的字符串进行HTML控件中常用的转义， 以转换成JSON标准格式
     ''' </summary>
     ''' <param name="s">[String] 被转换的字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function toJSON_execTranslate(s As String) As String
         ' Backslashes must be doubled first. Otherwise the backslashes added by the later
         ' replacements would be doubled too, and a tab would come out as \\t instead of \t.
@@ -207,11 +212,13 @@ Public Class JsonTools
 
         Return s
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 将JSON格式的数据， 转换成HashTable嵌ArrayList的数据格式
     ''' </summary>
     ''' <param name="source">[String] 被转换的JSON格式的字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function JSONto(ByVal source As String) As Object
         Dim bl_Array As Boolean = False
         Dim bl_Table As Boolean = False
@@ -276,11 +283,13 @@ Public Class JsonTools
 
         Return oTemp
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 将JSON格式的数据再去掉一些特殊的符号和空格等
     ''' </summary>
     ''' <param name="s">[String] 被转换的字符串</param>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function clearReg(ByVal s As String) As String
         ' CRLF is removed before lone LF. A lone CR is left in place.
         s = s.Replace(ControlChars.CrLf, "")
@@ -291,6 +300,7 @@ Public Class JsonTools
 
         Return s
     End Function
+#End If
 
     ''' <summary>
     ''' [摘  要] 分析JSON的数据， 分解出一个小项， 并将source减去这个小项

@@ -11,20 +11,30 @@ Namespace ESWeb10.ESWeb10
 ''' Opens or creates a case and builds its layout and data XML and its menus. Failures are reported
 ''' through errNumber and errDesc rather than thrown.
 ''' </summary>
-Public Class WebBook
+Partial Public Class WebBook
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errNumber As Integer
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errDesc As String
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public WorkDir As String
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public maMenus As New Hashtable
+#End If
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public maRuleMenus As New Hashtable
+#End If
 
     Private m_conn As connInfo
     Private m_DBAccessor As IDBAccessor
     Private m_ESM As New cESM
     Private m_Tmp As cTmp
-    Private m_newall As ESMetaObj.ESRtTables
-    Private m_tdic As New Dictionary(Of String, ESMetaObj.ESRtField)
+    Private m_newall As ESRtTables
+    Private m_tdic As New Dictionary(Of String, ESRtField)
 
     Private m_QueryRules As cRuleQrys
 
@@ -34,14 +44,17 @@ Public Class WebBook
     Private m_InsertRules As New cRules 'obselete
     Private m_ShowDetails As ArrayList
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Enum clickedBtnSave
         notClicked = 0
         clicked = 1
     End Enum
+#End If
 
     ''' <summary>
     ''' The connection is opened here, so every instance is tied to one local database key.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByRef conn As connInfo, ByRef localDba As CLDBCommon.IDBAccessor)
         m_conn = conn
         If localDba Is Nothing = False Then
@@ -51,19 +64,24 @@ Public Class WebBook
         Call ConnectDB()
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function loadFromSession(ByRef thisBookData As BookData) As BaseBook
         Dim bkObj As BaseBook
         bkObj = New BaseBook(m_conn, thisBookData, False, Nothing, False)
         Call dealwithrtcodes(bkObj.BookProp)
         Return bkObj
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
+#End If
 
     Private Sub ClearErr()
         errNumber = 0
@@ -77,7 +95,7 @@ Public Class WebBook
 
     Private Sub ConnectDB()
         '加载外部库相关配置
-        m_DBAccessor = CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, "")
+        m_DBAccessor = DBHelper.CreateDba2Local(m_conn.localDBKey, "")
         m_ESM.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
 
     End Sub
@@ -86,6 +104,7 @@ Public Class WebBook
     ''' Returns Nothing on failure, with errNumber and errDesc set. An id or work item opens an
     ''' existing case; otherwise a new case is created from RtId.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function NewBook(ByRef thisBook As BookProp, Optional ByVal userId As Integer = 0, Optional ByVal lastRepref As String = "", Optional ByVal lastKK As String = "", Optional ByVal TransPara As Hashtable = Nothing, _
     Optional ByVal noFormatConditions As Boolean = False, Optional ByVal onlyShowCompletedFlds As Boolean = False) As BaseBook
 
@@ -182,11 +201,14 @@ Public Class WebBook
 
         Return myBook
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub MakeTpRoot(ByRef TpRoot As XmlElement, ByVal thisBook As BookProp)
         Call dealwithrtcodes(thisBook)
         Call dealwithInputs(TpRoot, thisBook)
     End Sub
+#End If
 
     ''' <summary>
     ''' Always resets the output first. Each interval rule adds one line, id:seconds. Minute
@@ -197,7 +219,7 @@ Public Class WebBook
         If m_QueryRules.Count = 0 Then Exit Sub
         Dim m_qry As cRuleQry
         For Each m_qry In m_QueryRules
-            If Pubfunc.f_itemExists(EnumRuleOp.Interval, m_qry.Op, vbCrLf) Then
+            If Pubfunc.f_itemExists(Enum_esRuleOp.eFill_Interval, m_qry.Op, vbCrLf) Then
                 l_QueryRuleInterval &= m_qry.RuleId & ":" & m_qry.HInterval * IIf(m_qry.IntervalUnit = CESEnum_TimeUnit.minute, 60, 1) & vbCrLf
             End If
         Next m_qry
@@ -215,11 +237,11 @@ Public Class WebBook
         Dim rtypes As String = ""
         Dim vars As String = ""
         If m_QueryRules.Count <> 0 Then
-            Call Rules.GetQryRules(m_QueryRules, ids, EnumRuleOp.Query, names, icos, rtypes, vars)
+            Call Rules.GetQryRules(m_QueryRules, ids, Enum_RuleType.eRuleQry, names, icos, rtypes, vars)
         End If
 
         If m_updaterules.Count <> 0 Then
-            Call Rules.GetQryRules(m_updaterules, ids, EnumRuleOp.Update, names, icos, rtypes, vars)
+            Call Rules.GetQryRules(m_updaterules, ids, Enum_RuleType.eRuleUpd, names, icos, rtypes, vars)
         End If
 
         If ids.Length = 0 Then
@@ -245,18 +267,18 @@ Public Class WebBook
         Dim names As String = ""
         Dim rtypes As String = ""
         For i = 0 To m_QueryRules.Count - 1
-            If PubWeb.f_itemExists(EnumRuleOp.Query, m_QueryRules.Item(i).Op, vbCrLf) AndAlso m_QueryRules.Item(i).AppMenu Then
-                PubWeb.f_appItemToList(m_QueryRules.Item(i).RuleId, ids, vbCrLf, True)
-                PubWeb.f_appItemToList(m_QueryRules.Item(i).RuleName, names, vbCrLf, True)
-                PubWeb.f_appItemToList(m_QueryRules.Item(i).RuleType, rtypes, vbCrLf, False)
+            If pubfunc.f_itemExists(Enum_RuleType.eRuleQry, m_QueryRules.Item(i).Op, vbCrLf) AndAlso m_QueryRules.Item(i).AppMenu Then
+                pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleId, ids, vbCrLf, True)
+                pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleName, names, vbCrLf, True)
+                pubfunc.f_appItemToList(m_QueryRules.Item(i).RuleType, rtypes, vbCrLf, False)
             End If
         Next i
 
         For i = 0 To m_updaterules.Count - 1
             If m_updaterules.Item(i).AppMenu Then
-                PubWeb.f_appItemToList(m_updaterules.Item(i).RuleId, ids, vbCrLf, True)
-                PubWeb.f_appItemToList(m_updaterules.Item(i).RuleName, names, vbCrLf, True)
-                PubWeb.f_appItemToList(m_updaterules.Item(i).RuleType, rtypes, vbCrLf, False)
+                pubfunc.f_appItemToList(m_updaterules.Item(i).RuleId, ids, vbCrLf, True)
+                pubfunc.f_appItemToList(m_updaterules.Item(i).RuleName, names, vbCrLf, True)
+                pubfunc.f_appItemToList(m_updaterules.Item(i).RuleType, rtypes, vbCrLf, False)
             End If
         Next
 
@@ -368,16 +390,16 @@ Public Class WebBook
                 Err.Raise(mytmp.ErrNumber, , mytmp.ErrDescription)
             End If
 
-            m_newall = New ESMetaObj.ESRtTables
+            m_newall = New ESRtTables
             myall = New ESRtTableRepo()
             Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
-            m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
+            m_newall = myall.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
 
             myrules = New cRuleQryRepo()
             Call myrules.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
             Dim myfltr As New CESType_FilterRule()
             myfltr.rtIds = thisBook.RtId
-            myfltr.RuleType = EnumRuleOp.Query
+            myfltr.RuleType = Enum_RuleType.eRuleQry
             If thisBook.wftId > 0 Then
                 myfltr.wftId = thisBook.wftId
             End If
@@ -392,7 +414,7 @@ Public Class WebBook
             myfltr = New CESType_FilterRule()
             myfltr.rtIds = thisBook.RtId
             myfltr.RuleType = ""
-            myfltr.SuperRuleType = ESCal3.CESEnum_SuperRuleType.Update
+            myfltr.SuperRuleType = Enum_RuleType.eRuleUpd
             If thisBook.wftId > 0 Then
                 myfltr.wftId = thisBook.wftId
             End If
@@ -461,7 +483,7 @@ Public Class WebBook
 
             If lstTabEles.Count > 0 Then
                 Dim eleAttPro As XmlElement
-                Dim fld As ESMetaObj.ESRtField
+                Dim fld As ESRtField
                 For Each note As XmlElement In lstTabEles
                     eleAttPro = note
                     fld = m_newall.FindFld(CInt(eleAttPro.GetAttribute("fieldid")))
@@ -509,13 +531,13 @@ Public Class WebBook
 
         rdo = m_DBAccessor.ExecQuery("select * from esrtrule where RuleType=0 and rtid='" & Replace(rtid, "'", "''") & "' ", params, Nothing)
 
-        Dim fld As ESMetaObj.ESRtField
+        Dim fld As ESRtField
         Dim mytableid As String
         Dim myfldkey As String
         Dim myfieldid As String
-        Dim t As ESMetaObj.ESRtTable
+        Dim t As ESRtTable
         Dim mystdspec As String
-        Dim myfldstd As ESMetaObj.ESRtFldStd
+        Dim myfldstd As ESRtFldStd
         Using rdo
             Do While Not rdo.eof
                 mytableid = CStr(rdo.fields(0))
@@ -554,20 +576,20 @@ Public Class WebBook
         If Not filterEle Is Nothing Then
             nl = filterEle.SelectNodes("Filter[@ValueType=" & 7 & "]")
             For Each ele In nl
-                PubWeb.f_appItemToList(TrimFldValue(ele.GetAttribute("Value")), relaFlds, ",", True)
+                pubfunc.f_appItemToList(TrimFldValue(ele.GetAttribute("Value")), relaFlds, ",", True)
             Next
         End If
         nl = specRoot.SelectNodes("RelaFld")
         If nl.Count > 0 Then
             For Each ele In nl
-                PubWeb.f_appItemToList(ele.GetAttribute("FldId"), relaFlds, ",", True)
+                pubfunc.f_appItemToList(ele.GetAttribute("FldId"), relaFlds, ",", True)
             Next
         End If
         If relaFlds.Length > 0 Then
             If fldNode.HasAttribute("relaflds") Then
                 oldFlds = fldNode.GetAttribute("relaflds")
                 For Each fldId In relaFlds.Split(","c)
-                    PubWeb.f_appItemToList(fldId, oldFlds, ",", True)
+                    pubfunc.f_appItemToList(fldId, oldFlds, ",", True)
                 Next
                 relaFlds = oldFlds
             End If
@@ -715,6 +737,7 @@ Public Class WebBook
     ''' Errors here are recorded as -201 and are not rethrown. NewBook still builds the book, so
     ''' callers must check errNumber.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub ProcView_(ByRef thisBook As BookProp, ByRef tpRoot As XmlElement, ByRef printProp As String, ByRef inputsRoot As XmlElement, ByVal bNoClearDetail As Boolean, ByVal sLockFlds As String, ByVal sHideFlds As String)
         Dim CanInsert As Boolean
         Dim zzCanPrintCase As Boolean
@@ -807,13 +830,15 @@ Public Class WebBook
             Call RaiseErr(-201, ex.Message)
         End Try
     End Sub
+#End If
     ''' <summary>
     ''' Ids of linked fields in table order, joined by semicolons, for example 4;9.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function getLinkFlds() As String
-        Dim fld As ESMetaObj.ESRtField
+        Dim fld As ESRtField
         Dim s As String = ""
-        Dim t As ESMetaObj.ESRtTable
+        Dim t As ESRtTable
         Dim tbIndex As Integer
         Dim fldIndex As Integer
 
@@ -828,6 +853,7 @@ Public Class WebBook
         Next tbIndex
         Return s
     End Function
+#End If
     ''' <summary>
     ''' OnlyView -1 makes a field view-only. Hidden fields are handled last, so a field that is both
     ''' locked and hidden ends at -3.
@@ -998,6 +1024,7 @@ Public Class WebBook
     ''' Hashtable.Add throws on a duplicate key. Call this at most once per WebBook instance, and
     ''' never together with another path that adds the same names.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealMenu(ByVal thisBook As BookProp)
         If thisBook.IsReadOnly Then
             SetCommonMenu()
@@ -1065,10 +1092,10 @@ Public Class WebBook
         End If
 
         ' Reloads the table definitions and replaces the copy cached by InitRtCode.
-        m_newall = New ESMetaObj.ESRtTables
+        m_newall = New ESRtTables
         Dim myall As New ESRtTableRepo()
         Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
-        m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
+        m_newall = myall.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
 
         '表单辅助工具特殊处理 
         If m_newall.Count = 0 AndAlso maMenus.ContainsValue("displaynone") Then
@@ -1079,10 +1106,13 @@ Public Class WebBook
             End If
         End If
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub dealRuleMenu(ByVal btnName As String, ByVal sText As String)
         maRuleMenus.Add(btnName, sText)
     End Sub
+#End If
 
     ''' <summary>
     ''' Adds five fixed entries. A second call on the same instance throws on the duplicate keys.
@@ -1100,6 +1130,7 @@ Public Class WebBook
     ''' It also merges the touched columns into changedFlds, keyed by table. The result is joined
     ''' back with commas and tabs.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function noClear(ByVal sLastKK As String, ByVal kk As String, ByRef bNoClearDetail As Boolean, ByRef changedFlds As String) As Boolean
         Dim i As Integer
         Dim flds() As String '
@@ -1113,7 +1144,7 @@ Public Class WebBook
         '用于返回需要写的正确的sizeflds
         Dim ChangedDict As New Dictionary(Of String, String)
         Dim params As New CLDBCommon.cESParams
-        Dim thisFldObj As ESMetaObj.ESRtField
+        Dim thisFldObj As ESRtField
 
         '对于clientAdd进来的客户端Changed域，首先进行拆分
         If Len(changedFlds) > 0 Then
@@ -1127,7 +1158,7 @@ Public Class WebBook
         End If
 
         Dim arrFlds() As String
-        Dim thistable As ESMetaObj.ESRtTable
+        Dim thistable As ESRtTable
         Dim lnFld As Integer
         Dim fldIndex As Integer
 
@@ -1169,11 +1200,11 @@ Public Class WebBook
                         End If
                         ' The field is listed for clearing on the detail tables below even when
                         ' the dynamic copy was skipped.
-                        PubWeb.f_appItemToList(fldName, resultV, vbTab, True)
-                        PubWeb.f_appItemToList(fldName, rdFlds, ",", True)
+                        pubfunc.f_appItemToList(fldName, resultV, vbTab, True)
+                        pubfunc.f_appItemToList(fldName, rdFlds, ",", True)
                         'hand没有复制
                         If thistable.Style = CESEnum_TabStyle.hand Then
-                            PubWeb.f_appItemToList(fldName, arrFlds(thisFldObj.HeadMark), ",", True)
+                            pubfunc.f_appItemToList(fldName, arrFlds(thisFldObj.HeadMark), ",", True)
                         End If
                     End If
                     thisFldObj = Nothing
@@ -1230,6 +1261,7 @@ Public Class WebBook
         End If
         Return True
     End Function
+#End If
 
     ''' <summary>
     ''' transHash maps a field key to an ArrayList of values, one per row. On dynamic tables the
@@ -1239,8 +1271,8 @@ Public Class WebBook
     Private Sub trandealwithRuleClear(ByVal transHash As Hashtable, ByRef changedFlds As String, ByVal tranKK As String)
         Dim words() As String '
         Dim dbCon As Boolean
-        Dim thisFld As ESMetaObj.ESRtField
-        Dim td As New ESMetaObj.ESRtTable()
+        Dim thisFld As ESRtField
+        Dim td As New ESRtTable()
         Dim transKeyId_n_FldId As Dictionary(Of String, String)
         Dim SrcChgFlds As New Dictionary(Of String, String)
         transKeyId_n_FldId = New Dictionary(Of String, String)
@@ -1298,7 +1330,7 @@ Public Class WebBook
                     validFldIdstr = thiskeyid
                     If SrcChgFlds.ContainsKey(validFldIdstr) Then
                         tofoundStr = SrcChgFlds(validFldIdstr)
-                        PubWeb.f_appItemToList(thisFieldID, tofoundStr, ",", True)
+                        pubfunc.f_appItemToList(thisFieldID, tofoundStr, ",", True)
                         SrcChgFlds(validFldIdstr) = tofoundStr
                     Else
                         SrcChgFlds.Add(validFldIdstr, thisFieldID)
@@ -1380,12 +1412,13 @@ Public Class WebBook
     ''' numeric key is compared with field ids, anything else with field names. The first match over
     ''' all tables wins. When nothing matches, tab is left unchanged and Nothing is returned.
     ''' </summary>
-    Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESMetaObj.ESRtTables, ByRef tab As ESMetaObj.ESRtTable) As ESMetaObj.ESRtField
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+    Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESRtTables, ByRef tab As ESRtTable) As ESRtField
         Dim fatherFld As String = ""
         Dim ff As Boolean = False
         Dim tabIdx, fldIdx As Integer
-        Dim f_tab As ESMetaObj.ESRtTable
-        Dim f_fld As ESMetaObj.ESRtField
+        Dim f_tab As ESRtTable
+        Dim f_fld As ESRtField
         Dim thisFldName As String
         If InStr(FldName, "_") > 0 Then
             ff = True
@@ -1418,11 +1451,13 @@ Public Class WebBook
         tab = f_tab
         Return f_fld
     End Function
+#End If
 
     ''' <summary>
     ''' clientHash is cleared first. Only fields with edit style 2, 3 or 4 are examined. The parent
     ''' of a dynamic field must carry a tableId attribute.
     ''' </summary>
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetTreeInfo(ByRef clientHash As Hashtable, ByRef tpRoot As XmlElement, ByRef tsNode As XmlElement)
         clientHash.Clear()
 
@@ -1432,7 +1467,7 @@ Public Class WebBook
         If nl.Count = 0 Then Exit Sub
 
         Dim i As Integer
-        Dim f As ESMetaObj.ESRtField
+        Dim f As ESRtField
         Dim fldNode As XmlElement
         Dim fStyle As editStyle
         Dim fFldStds As ESMetaObj.ESRtFldStds
@@ -1442,12 +1477,12 @@ Public Class WebBook
             fStyle = CInt(fldNode.GetAttribute("edtstyle"))
             myfield = New ES.Field(fldNode)
             If fStyle = editStyle.dynamic Then
-                Dim myTable As ESMetaObj.ESRtTable
+                Dim myTable As ESRtTable
                 myTable = m_newall.Item(fldNode.ParentNode.Attributes.Item("tableId").Value)
                 f = myTable.Fields.Item(fldNode.GetAttribute("fieldid"))
                 fFldStds = f.FldStdList
                 For i = 0 To fFldStds.Count - 1
-                    Dim fldStd As ESMetaObj.ESRtFldStd
+                    Dim fldStd As ESRtFldStd
                     fldStd = fFldStds.Item(i)
                     If Not String.IsNullOrEmpty(fldStd.StdFilterSpec) Then
                         XMLStdFilterSpec(fldStd.StdFilterSpec, fldNode)
@@ -1455,7 +1490,7 @@ Public Class WebBook
                     fldStd = Nothing
                 Next i
                 For i = 0 To fFldStds.Count - 1
-                    Dim fldStd As ESMetaObj.ESRtFldStd
+                    Dim fldStd As ESRtFldStd
                     fldStd = fFldStds.Item(i)
                     ' stdname is overwritten on each pass, so the node ends with the last
                     ' standard's name. Tree parameters are still computed once per standard.
@@ -1469,6 +1504,7 @@ Public Class WebBook
 
         Next
     End Sub
+#End If
     ''' <summary>
     ''' One entry is kept per tree and field id, and the first call for a key wins. The stored list
     ''' holds the field id and the tree parameters joined by CRLF.
@@ -1493,9 +1529,9 @@ Public Class WebBook
             Dim str2() As String
             Dim i As String
             Dim myTpField As ES.Field
-            Dim myESRtField As ESMetaObj.ESRtField
-            Dim thisTable As ESMetaObj.ESRtTable
-            Dim thisStd As ESMetaObj.ESRtFldStd
+            Dim myESRtField As ESRtField
+            Dim thisTable As ESRtTable
+            Dim thisStd As ESRtFldStd
             Dim isStdnomatch As Boolean
             str2 = tpara.Split(",")
 
@@ -1522,7 +1558,7 @@ Public Class WebBook
                 Next
                 ' A field whose standard is set to FilterNoMatch passes -1 instead of the table
                 ' id. When several tables hold the field, the last one decides.
-                ttpra = ttpra & myTpField(CInt(IIf(isStdnomatch, -1, myField.tabId)))
+                ttpra = ttpra & myTpField.coordinatesEx(CInt(IIf(isStdnomatch, -1, myField.tabId)))
             Next i
         End If
 

@@ -1,4 +1,4 @@
-Namespace GardaLia.Resources
+Namespace ESWeb10.Resources
 Partial Public Class res
 
     Private Shared resourceCulture As Global.System.Globalization.CultureInfo

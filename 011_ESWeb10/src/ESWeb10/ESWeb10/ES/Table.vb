@@ -3,7 +3,7 @@ Imports System.Web
 Imports System
 Imports ESCal10.ESSHARE
 Namespace ESWeb10.ESWeb10.ES
-    Public Class Table
+    Partial Public Class Table
         Private moTableNode As XmlElement
         ''' <summary>
         ''' Values compared by tableCategory with the "s" attribute of a table element.
@@ -22,7 +22,7 @@ Namespace ESWeb10.ESWeb10.ES
             End Get
         End Property
     End Class
-    Public Class Field
+    Partial Public Class Field
         Private moTableNode As XmlElement
         Private moFieldNode As XmlElement
         Private moTable As Table

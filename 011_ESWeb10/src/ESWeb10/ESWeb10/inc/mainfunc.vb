@@ -4,7 +4,7 @@ Imports System.Xml
 Imports ESWeb10.ESWeb10
 
 Namespace ESWeb10.ESWeb10.inc
-Public Module mainfunc
+Partial Public Module mainfunc
 
     Public Function getXHID(ByVal coll As Collections.Specialized.NameValueCollection) As String
         Return coll.GetValues("xh-id")(0).ToString

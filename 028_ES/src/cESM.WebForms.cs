@@ -1,0 +1,72 @@
+using System;
+
+/// <summary>
+/// The forms in which the VB web site (ESWeb10) calls the case manager: the same operations
+/// without the save result, which they drop.
+/// </summary>
+public partial class cESM : BaseDBOperator
+{
+    public bool CheckOut(string rcIds, string wiIds)
+    {
+        DateTime openTime = DateTime.Now;
+        return CheckOut(ref openTime, false, ref rcIds, ref wiIds);
+    }
+
+    public bool CaseDelete(string rcIds, string rtId, bool inTrans, string ruleName)
+    {
+        cSaveResult result = new cSaveResult();
+        return CaseDelete(rcIds, rtId, ref result, inTrans, ruleName);
+    }
+
+    public bool Undo(string wiId, ref string delWiIds, ref string delRcIds, bool undoAllNextSteps)
+    {
+        cSaveResult result = new cSaveResult();
+        return Undo(wiId, ref delWiIds, ref delRcIds, ref result, undoAllNextSteps);
+    }
+
+    public bool RepearWorkItem(string wiId, ref string delWiIds, bool ifCheckUndo)
+    {
+        cSaveResult result = new cSaveResult();
+        return RepearWorkItem(wiId, ref delWiIds, ref result, ifCheckUndo);
+    }
+
+    public bool DeleteProc(string rcId, ref string delWiIds, bool inTrans, string ruleName)
+    {
+        cSaveResult result = new cSaveResult();
+        return DeleteProc(rcId, ref delWiIds, ref result, inTrans, ruleName);
+    }
+
+    public bool BatchBackWorkItem(string rtId, string wiIds, string datas, string rcIds, ref string delIds)
+    {
+        cSaveResult result = new cSaveResult();
+        return BatchBackWorkItem(rtId, wiIds, datas, rcIds, ref delIds, ref result);
+    }
+    public bool BackWorkItem(string wiId, ref string delIds, string rcId, string rtId, string kk, ref string backWi)
+    {
+        cSaveResult result = new cSaveResult();
+        return BackWorkItem(wiId, ref delIds, rcId, rtId, kk, ref backWi, ref result);
+    }
+
+    /// <summary>The save without the cases to save again (reSaveRcIds), which the caller does not read.</summary>
+    public bool CaseSave(string kk, string rtId, string rcId, ref string fldsHasAutoId, ref string prompt, ref string openIds, ref string wiIds,
+        bool isNewCase, string wiId = "", int wftId = 0, string wftName = "", bool temporary = false, int userId = 0, string nextWfts = "",
+        bool wiReadOnly = false, string formFile = "", string location = "", bool isCaxForm = false)
+    {
+        string reSaveRcIds = "";
+        return CaseSave(kk, rtId, rcId, ref fldsHasAutoId, ref prompt, ref openIds, ref wiIds, ref reSaveRcIds, isNewCase, wiId, wftId, wftName,
+            temporary, userId, nextWfts, wiReadOnly, formFile, location, isCaxForm);
+    }
+
+    /// <summary>The template's tables for the user, without the rights and options, which the caller does not read.</summary>
+    public bool GetBenchTmpTable(ref ESRtTables tabs, string rtId, int userId, int tId)
+    {
+        cUserTmpAcl acl = null;
+        return GetBenchTmpTable(ref tabs, ref acl, rtId, userId, new ESCore3.CESType_UserOption(), tId);
+    }
+
+    /// <summary>The list's form: marks the case open and tells whether it opened read-only; the last flag has no counterpart here.</summary>
+    public bool MarkOpen(string rcId, string wiId, ref bool ifReadOnly, bool readOnly, bool fromList)
+    {
+        return MarkOpen(rcId, wiId, readOnly, ref ifReadOnly);
+    }
+}
