@@ -111,7 +111,7 @@ namespace EsWeb.Utility.ESWebCore
             }
             else
             {
-                JsCaseBook.ShowData("",fillFlds:last_rc);
+                JsCaseBook.ShowData("", "", last_rc);
                 WpsInitPrtAcl();
             }
             FillSignature();

@@ -1,0 +1,30 @@
+namespace EsWeb.Utility.ESWebCore
+{
+    public partial class WebBookRepo
+    {
+        /// <summary>
+        /// Formula cell (sh, r, c), and the formulas that read it, join the formulas to calculate; with onlyCalBlank
+        /// only while the cell is still empty.
+        /// </summary>
+        private void GetNeedCalOnRCNode(int sh, int r, int c, bool onlyCalBlank = true)
+        {
+            var key = ESCalculator.joinId(sh, r, c);
+            ESWebFormula f;
+            if (m_hFormulaCells.ContainsKey(key) || !m_hAllFormula.TryGetValue(key, out f)) return;
+            if (onlyCalBlank)
+            {
+                var cell = Util.GetCell(m_oXlBookData.cells, sh, r, c);
+                if (cell != null && !string.IsNullOrEmpty(cell.v)) return;
+            }
+            m_hFormulaCells.Add(key, f);
+            moCalculator.getNeedCalCellsByParam(sh, r, c, m_hAllFormula, ref m_hFormulaCells);
+        }
+
+        /// <summary>When the book opens: the formulas whose cells are still empty, with the formulas that read them.</summary>
+        private void getFomulaCellsOnPageLoad()
+        {
+            foreach (var f in m_hAllFormula.Values.ToList())
+                GetNeedCalOnRCNode(f.sh, f.r, f.c, true);
+        }
+    }
+}
