@@ -26,5 +26,21 @@ namespace EsWeb.Utility.ESWebCore
             foreach (var f in m_hAllFormula.Values.ToList())
                 GetNeedCalOnRCNode(f.sh, f.r, f.c, true);
         }
+    
+        /// <summary>
+        /// Marks the cells the formulas read (auto bit 1, beside the rules' 2, charts' 4 …): a change there makes the
+        /// client ask for a recalculation.
+        /// </summary>
+        private void getAutoChgByFormulors(bool upd = false)
+        {
+            foreach (var f in m_hAllFormula.Values)
+                foreach (var pa in f.pas)
+                {
+                    if (pa.sh == 0) continue;
+                    for (var r = pa.r1_pc; r <= Math.Max(pa.r1_pc, pa.r2_pc); r++)
+                        for (var c = pa.c1_pc; c <= Math.Max(pa.c1_pc, pa.c2_pc); c++)
+                            pushInHashTable(pa.sh, r, c, 1, upd);
+                }
+        }
     }
 }
