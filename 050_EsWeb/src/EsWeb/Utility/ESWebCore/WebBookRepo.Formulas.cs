@@ -42,5 +42,18 @@ namespace EsWeb.Utility.ESWebCore
                             pushInHashTable(pa.sh, r, c, 1, upd);
                 }
         }
+    
+        /// <summary>
+        /// Marks in the book's cells what a change of each sets off (formulas, rules, charts, conditional formats,
+        /// decoded bar codes), as the VB site's GetAutoPostbackCells does, through 050's getAutoChg pieces.
+        /// </summary>
+        private void AppendAuto2ArrV()
+        {
+            getAutoChgByFormulors();
+            getAutoChgByRule();
+            getAutoChgByChart();
+            getAutoChgByFmtCondition();
+            GetAutoChgByDecode();
+        }
     }
 }
