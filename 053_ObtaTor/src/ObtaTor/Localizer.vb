@@ -1,0 +1,37 @@
+Namespace ObtaTor
+    ''' <summary>
+    ''' The dialogs' texts by resource id (this library's resources through VeltaVia's ResourceControl; an id that is
+    ''' not there gives the default text).
+    ''' </summary>
+    Public Module Localizer
+        Public Function tdy(resId As Object, Optional defaultText As String = "") As String
+            Return ResourceControl.LoadResString(CStr(resId), defaultText)
+        End Function
+    End Module
+
+    ''' <summary>
+    ''' Names of the cell font styles, in the order their index is stored (0 normal, 1 italic, 2 bold, 3 bold italic).
+    ''' </summary>
+    Public NotInheritable Class FontFormatter
+        Public Enum FontStyle2
+            Normal = 0
+            Italic = 1
+            Bold = 2
+            BoldAndItalic = 3
+        End Enum
+
+        Public Shared Function GetFontStyle(style As FontStyle2) As String
+            Select Case style
+                Case FontStyle2.Italic
+                    Return Localizer.tdy("R26901", "倾斜")
+                Case FontStyle2.Bold
+                    Return Localizer.tdy("R26902", "加粗")
+                Case FontStyle2.BoldAndItalic
+                    Return Localizer.tdy("R26903", "加粗 倾斜")
+                Case Else
+                    Return Localizer.tdy("R26900", "常规")
+            End Select
+        End Function
+    End Class
+
+End Namespace
