@@ -48,11 +48,12 @@ namespace EsWeb.Utility.ESWebCore
         /// <summary>
         /// Runs rules (ids) on the book. useBy "manualApply" fills from where the user stands (sheetIdx, r, c) on,
         /// "first"/"second"/"manualFill" only the matched rows there. hasOps: a rule made drop-down lists;
-        /// expanded: rows were added or removed; openIds/errMsg: the documents the rules opened and their error.
+        /// expanded: rows were added or removed; openIds/errMsg: the documents the rules opened and their error;
+        /// useAppOrder: run them in the rules' own order rather than as listed.
         /// </summary>
         public bool Rule_Apply(string useBy, List<string> rules, List<RuleInputParam> inputs, ref bool hasOps, ref bool expanded,
             ref string openIds, ref string errMsg, bool sendMsg = false, int sheetIdx = -1, int r = -1, int c = -1,
-            int r2 = -1, int c2 = -1, bool ordExec = false)
+            int r2 = -1, int c2 = -1, bool useAppOrder = true)
         {
             var ids = string.Join(",", rules.Where(x => !string.IsNullOrWhiteSpace(x)));
             if (ids == "") return true;
@@ -60,12 +61,12 @@ namespace EsWeb.Utility.ESWebCore
             if (sheetIdx >= 0 && r >= 0 && c >= 0)
             {
                 rng = new XlRng();
-                rng.SetRng(r, c, r2 < 0 ? r : r2, c2 < 0 ? c : c2, sheetIdx);
+                rng.SetRng(r, c, r2 >= r ? r2 : r, c2 >= c ? c2 : c, sheetIdx);
             }
             bool manualFill = useBy == "first" || useBy == "second" || useBy == "manualFill";
             m_oRuleAgent = NewAgent();
             m_oRuleAgent.InputVar = inputs == null ? "" : string.Join(",", inputs.Select(p => p.Name + ":" + p.Val));
-            m_oRuleAgent.AppendRules(ids, false, false, 0, ordExec);
+            m_oRuleAgent.AppendRules(ids, false, false, 0, useAppOrder);
             while (!m_oRuleAgent.IsEmpty)
             {
                 cRuleBase rule = null;
