@@ -57,7 +57,8 @@ namespace EsWeb.Controllers
                 // Query objects also return their query id. The other types return 0.
                 if (o.ObjType == CESEnum_objType.objQry)
                 {
-                    var qryrepo = new ESQryRepo().Connect(st);
+                    var qryrepo = new ESQryRepo();
+                    qryrepo.Connect(st);
                     var qry = qryrepo.GetOneByObjId(id);
                     if (qry == null)
                         EchoError(qryrepo);
@@ -87,7 +88,8 @@ namespace EsWeb.Controllers
                 EchoError(repo);
             }
             //dics
-            var repoTmp = new cTmpRepo().Connect(st);
+            var repoTmp = new cTmpRepo();
+            repoTmp.Connect(st);
             var dics = repoTmp.GetWebFillable();
             //userrule
             var filters = GetUserFilter();
@@ -196,7 +198,7 @@ namespace EsWeb.Controllers
                                 m.Id = "outLink" + ol.Id;
                                 m.Menu = ol.ClassName;
                                 m.MenuPath = ol.ClassFullName;
-                                m.ObjType = CESEnum_objType.objBanner;
+                                m.ObjType = (int)CESEnum_objType.objBanner;
                                 m.Path = parapath;
                                 dataM.Add(m);
                             }
@@ -210,11 +212,11 @@ namespace EsWeb.Controllers
             foreach (CESType_ESMenuItem it in dataM)
             {
                 MenuItem l2 = a;
-                if (it.ObjType == CESEnum_objType.objBanner)
+                if (it.ObjType == (int)CESEnum_objType.objBanner)
                 {
                     continue;
                 }
-                if (!useBI && it.ObjType == CESEnum_objType.objDashBoard)
+                if (!useBI && it.ObjType == (int)CESEnum_objType.objDashBoard)
                 {
                     continue;
                 }
@@ -260,7 +262,7 @@ namespace EsWeb.Controllers
                     tmp1home = it;
                 }
                 MenuItem l2 = a;
-                if (it.ObjType == CESEnum_objType.objBanner)
+                if (it.ObjType == (int)CESEnum_objType.objBanner)
                 {
                     var c = l4.Children;
                     c.Add(new MenuItem()
@@ -271,7 +273,7 @@ namespace EsWeb.Controllers
                     });
                     continue;
                 }
-                if (!useBI && it.ObjType == CESEnum_objType.objDashBoard)
+                if (!useBI && it.ObjType == (int)CESEnum_objType.objDashBoard)
                 {
                     continue;
                 }
@@ -307,12 +309,12 @@ namespace EsWeb.Controllers
                 var l5 = new MenuItem()
                 {
                     Name = it.Name,
-                    Type = it.ObjType == CESEnum_objType.objDashBoard ? "BI" : it.ItmType,
-                    Data = it.ObjType == CESEnum_objType.objDashBoard ? new { url = string.Format(biurlfmt, it.Id) } : null,
+                    Type = it.ObjType == (int)CESEnum_objType.objDashBoard ? "BI" : it.ItmType,
+                    Data = it.ObjType == (int)CESEnum_objType.objDashBoard ? new { url = string.Format(biurlfmt, it.Id) } : null,
                     Id = it.Id,
                     Icon = icopath
                 };
-                if (it.ObjType == CESEnum_objType.objUnknown)
+                if (it.ObjType == (int)CESEnum_objType.objUnknown)
                 {
                     // A template marked false in the web-fillable map loses the "C" from its item
                     // type.
@@ -333,7 +335,7 @@ namespace EsWeb.Controllers
                     l2.Children.Add(l5);
                 }
                 //add condition
-                if (it.ObjType == CESEnum_objType.objUnknown || it.ObjType == CESEnum_objType.objQry)
+                if (it.ObjType == (int)CESEnum_objType.objUnknown || it.ObjType == (int)CESEnum_objType.objQry)
                 {
                     // Attaches the saved filters of this template or query beneath its menu entry.
                     // The "-qry" suffix depends on the entry's type being "V".
@@ -351,13 +353,13 @@ namespace EsWeb.Controllers
                 }
                 // For BI items the URL built with biurlfmt is overwritten here, from a fresh home
                 // lookup, with the token placed before objId.
-                if (it.ObjType == CESEnum_objType.objDashBoard)
+                if (it.ObjType == (int)CESEnum_objType.objDashBoard)
                 {
                     l5.Type = "BI";
                     l5.Id = it.Id;
                     l5.Data = new { url = CacheHelper.GetESHome(st, false).GetBIUrl(st.server) + "/Home/Board?QZToken=" + st.loginInfo.authToken + "&objId=" + it.Id };
                 }
-                if (it.ObjType == CESEnum_objType.objBanner)
+                if (it.ObjType == (int)CESEnum_objType.objBanner)
                 {
                     l5.Type = it.ItmType;
                     l5.Id = it.Id;

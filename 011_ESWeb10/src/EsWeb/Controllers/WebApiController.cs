@@ -430,7 +430,7 @@ namespace EsWeb.Controllers
 
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(this.st);
-                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId);
                 if (rtTables == null)
                     return Api(new ResponeBase(rtTableRepo.ErrDescription));
 
@@ -446,7 +446,7 @@ namespace EsWeb.Controllers
                 if (reqData.fillerType == 0)
                 {
                     ESUser user = users.Find(o => o.Name.ToLower() == reqData.filler.ToLower());
-                    if (user == null || user.AccState == CESEnum_UserState.locked)
+                    if (user == null || user.AccState == (int)CESEnum_UserState.locked)
                     {
                         Models.StateManager.log.log("NewCase :" + string.Format(Util.GetString(Resources.res.ResourceManager, "R84724", "填报人 {0} 不存在或已停用"), reqData.filler));
                         return Api(new ResponeBase(string.Format(Util.GetString(Resources.res.ResourceManager, "R84724", "填报人 {0} 不存在或已停用"), reqData.filler)));
@@ -627,7 +627,7 @@ namespace EsWeb.Controllers
                                 if (reqData.fillerType == 1 && rtTable.Style == CESEnum_TabStyle.unknown && reqData.filler == $"{dt.dtName}.{fld.fldName}")
                                 {
                                     ESUser user = users.Find(o => o.Name.ToLower() == v.ToLower());
-                                    if (user == null || user.AccState == CESEnum_UserState.locked)
+                                    if (user == null || user.AccState == (int)CESEnum_UserState.locked)
                                     {
                                         // A bad filler is only recorded. The record is still saved
                                         // below, with filler left at 0.
@@ -769,7 +769,7 @@ namespace EsWeb.Controllers
                 {
                     ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                     rtTableRepo.Connect(this.st);
-                    ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                    ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId);
                     if (rtTables == null)
                         return Api(new ResponeBase(rtTableRepo.ErrDescription));
                     #region 拼接where语句
@@ -909,7 +909,7 @@ namespace EsWeb.Controllers
 
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(this.st);
-                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                ESRtTables rtTables = rtTableRepo.GetAll(tmp.RtId);
                 if (rtTables == null)
                     return Api(new ResponeBase(rtTableRepo.ErrDescription));
 
@@ -1450,7 +1450,7 @@ namespace EsWeb.Controllers
                     #region 预处理，记录图片、附件的个数
                     ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                     rtTableRepo.Connect(this.st);
-                    rtTables = rtTableRepo.GetAll(tmp.RtId, onlyUserFld: false);
+                    rtTables = rtTableRepo.GetAll(tmp.RtId);
                     if (rtTables == null)
                         return Api(new ResponeBase(rtTableRepo.ErrDescription));
 

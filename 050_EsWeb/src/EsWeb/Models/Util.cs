@@ -63,6 +63,12 @@ namespace EsWeb.Models
             return v ?? dft;
         }
 
+        public static int GetSetting(string key, int dft)
+        {
+            int v;
+            return int.TryParse(WebConfigurationManager.AppSettings[key], out v) ? v : dft;
+        }
+
         public static void WriteSetting(string key, string value)
         {
             WriteSetting(new Dictionary<string, string> { { key, value } });
@@ -125,6 +131,21 @@ namespace EsWeb.Models
         public static string GetChartPath(string name)
         {
             return Path.Combine(MapPath("~/chart"), name ?? "");
+        }
+
+        /// <summary>
+        /// What a new password must be, by the login rule of database db (the connection's own when empty): its
+        /// least length, mixed case, digits and letters, special characters; null when the rule can't be read.
+        /// </summary>
+        public static object GetPwdTip(CESTypeConnState st, string db)
+        {
+            if (!string.IsNullOrEmpty(db)) st.db = db;
+            var repo = new ESGlobalSafeRepo();
+            repo.Connect(st);
+            var rule = repo.GetLoginRule();
+            if (rule == null) return null;
+            return new { minLen = rule.PwdMinLen, caseMixed = rule.PwdCaseMixed, numCharMixed = rule.PwdNumCharMixed,
+                specialChars = rule.PwdHasSpecialChar ? rule.SpecialChars : "" };
         }
 
         /// <summary>
@@ -248,9 +269,11 @@ namespace EsWeb.Models
 
         #region XML
 
-        public static void SetAttribute(XmlNode node, string name, object value)
+        /// <summary>Sets the attribute (true/false as 1/0, enum members as their numbers); the node, for chaining.</summary>
+        public static XmlNode SetAttribute(XmlNode node, string name, object value)
         {
             ((XmlElement)node).SetAttribute(name, value == null ? "" : (value is bool b ? (b ? "1" : "0") : value is Enum ? ((int)value).ToString() : Convert.ToString(value, CultureInfo.InvariantCulture)));
+            return node;
         }
 
         public static string GetAttribute(XmlNode node, string name, string dft = "")
@@ -294,6 +317,11 @@ namespace EsWeb.Models
             return GetAttribute(node, name, dft);
         }
 
+        public static int getNodeAttr(this XmlElement node, string name, int dft)
+        {
+            return GetAttributeInt(node, name, dft);
+        }
+
         public static string GetAttribute(this XmlNode node, string name)
         {
             return GetAttribute(node, name, "");
@@ -325,7 +353,7 @@ namespace EsWeb.Models
             return o;
         }
 
-        public static T Clone<T>(T obj)
+        public static T Clone<T>(this T obj)
         {
             return JsonConvert.DeserializeObject<T>(JsonConvert.SerializeObject(obj, _jsonSerializerSettings));
         }
@@ -403,6 +431,17 @@ namespace EsWeb.Models
             if (o == null || o is DBNull) return dft;
             if (o is int i) return i;
             return double.TryParse(o.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, out var d) ? (int)d : dft;
+        }
+
+        /// <summary>The items of a list written as text, sep between them (empty items dropped).</summary>
+        public static List<string> ToList(this string s, char sep)
+        {
+            return (s ?? "").Split(new[] { sep }, StringSplitOptions.RemoveEmptyEntries).ToList();
+        }
+
+        public static List<T> ToList<T>(string s, char sep)
+        {
+            return ToList(s, sep).Select(x => (T)Convert.ChangeType(x, typeof(T), CultureInfo.InvariantCulture)).ToList();
         }
 
         /// <summary>The items of a list separated by sep (empty items dropped).</summary>
@@ -484,10 +523,12 @@ namespace EsWeb.Models
         }
 
         /// <summary>Drops the characters of ignore (a field's formatting characters, such as thousands separators) from value.</summary>
-        public static void IgnoreChar(string ignore, ref string value)
+        public static void IgnoreChar(string ignore, ref object value)
         {
-            if (string.IsNullOrEmpty(ignore) || string.IsNullOrEmpty(value)) return;
-            foreach (var ch in ignore) value = value.Replace(ch.ToString(), "");
+            if (string.IsNullOrEmpty(ignore) || value == null) return;
+            var s = value.ToString();
+            foreach (var ch in ignore) s = s.Replace(ch.ToString(), "");
+            value = s;
         }
 
         public static string ToRgbString(string oleColor)
@@ -497,12 +538,12 @@ namespace EsWeb.Models
         }
 
         /// <summary>A size limit such as "500", "500K" or "2M" in bytes (0 for none).</summary>
-        public static long GetFileSizeLimit(string s)
+        public static int GetFileSizeLimit(string s)
         {
             if (string.IsNullOrWhiteSpace(s)) return 0;
             s = s.Trim().ToUpperInvariant();
             long mul = s.EndsWith("M") ? 1024 * 1024 : s.EndsWith("K") ? 1024 : 1;
-            return double.TryParse(s.TrimEnd('M', 'K', 'B'), NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (long)(v * mul) : 0;
+            return double.TryParse(s.TrimEnd('M', 'K', 'B'), NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (int)(v * mul) : 0;
         }
 
         /// <summary>The comparison operator of a condition written as text (=, &gt;, like …) or as its number.</summary>
@@ -631,6 +672,15 @@ namespace EsWeb.Models
         public static string ToBase64ImgData(byte[] b)
         {
             return "data:image/png;base64," + Convert.ToBase64String(b ?? new byte[0]);
+        }
+
+        public static string ToBase64ImgData(Image img)
+        {
+            using (var ms = new MemoryStream())
+            {
+                img.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
+                return ToBase64ImgData(ms.ToArray());
+            }
         }
 
         /// <summary>Shrinks a picture file (at lower JPEG quality, then smaller) until it is at most maxBytes.</summary>

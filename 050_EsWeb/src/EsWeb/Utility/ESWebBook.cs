@@ -217,7 +217,7 @@ namespace EsWeb.Utility
                 if (wb.thisBook.RulesPreSave != null && wb.thisBook.RulesPreSave.Count > 0)
                 {
                     wb.ApplyRulesOnAutoIdsBeforeSave();
-                    wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList());
+                    wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList(), null);
                     if (!wb.moBaseBook.xl_2_localDb(null))
                     {
                         pushErr_(-1, wb.moBaseBook.ErrDescription);
@@ -319,7 +319,7 @@ namespace EsWeb.Utility
                         if (wb.thisBook.RulesPreSave != null && wb.thisBook.RulesPreSave.Count > 0)
                         {
                             wb.ApplyRulesOnAutoIdsBeforeSave();
-                            wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList());
+                            wb.ApplyRules("presave", wb.thisBook.RulesPreSave.Select(t => t.Id).ToList(), null);
                             if (!wb.moBaseBook.xl_2_localDb(null))
                             {
                                 pushErr_(wb.ErrNumber, string.Format(error, "ReSave", db, rcId, wb.thisBook.RtName, wb.moBaseBook.ErrDescription));
@@ -602,7 +602,7 @@ namespace EsWeb.Utility
                 {
                     if (!rs.eof)
                     {
-                        mainCount = int.Parse(rs.fields[0].value.ToString());
+                        mainCount = int.Parse(rs.fields(0).ToString());
                     }
                 }
                 // An empty main table means there is nothing to build records from, and that
@@ -795,12 +795,12 @@ namespace EsWeb.Utility
                 {
                     type = ESDataTypes.ESNumber;
                 }
-                tempTable.AddField(name, type: type, 
-                    isPK: f.IsPk);
+                tempTable.AddField(name, dataType: type, 
+                    isPk: f.IsPk);
                 sb.Append(name).Append(" ").Append(f.InnerType).Append(",");
 
             }
-            tempTable.AddField("ExcelServerRn", type: ESDataTypes.ESInt);
+            tempTable.AddField("ExcelServerRn", dataType: ESDataTypes.ESInt);
             sb.Append("ExcelServerRn int");
             createSql = string.Format("create table {0} ({1})", SqlHelper.AddSquareBrackets(tabName, dBMSType), sb.ToString());
             return tempTable;

@@ -478,7 +478,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 seri[@"PieLineColor"] = System.Drawing.Color.Black.ToArgb().ToString();
             }
-            if (XlAxisGroupType.xlSecondary == (XlAxisGroupType)Util.GetXmlAttrInt(seriesNode, "AxisGroup", 1))
+            if (XlAxisGroup.xlSecondary == (XlAxisGroup)Util.GetXmlAttrInt(seriesNode, "AxisGroup", 1))
             {//第二套Y坐标  
                 seri.YAxisType = AxisType.Secondary;
             }
@@ -995,7 +995,7 @@ namespace EsWeb.Utility.ESWebCore
             switch (axisNode.Attributes["type"].Value.ToLower())
             {
                 case "x":
-                    if (XlAxisGroupType.xlSecondary == (XlAxisGroupType)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
+                    if (XlAxisGroup.xlSecondary == (XlAxisGroup)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
                     {
                         axis = area.AxisX2;
                     }
@@ -1007,7 +1007,7 @@ namespace EsWeb.Utility.ESWebCore
                     iscategory = true;
                     break;
                 case "y":
-                    if (XlAxisGroupType.xlSecondary == (XlAxisGroupType)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
+                    if (XlAxisGroup.xlSecondary == (XlAxisGroup)(Util.GetXmlAttrInt(axisNode, "AxisGroup", 1)))
                     {
                         axis = area.AxisY2;
                     }
@@ -1150,7 +1150,7 @@ namespace EsWeb.Utility.ESWebCore
             //年月时间刻度单位
 
 
-            if (iscategory && Util.GetXmlAttrInt(axisNode, "CategoryType", (int)XlAxisCategoryType.xlCategoryScale) == (int)XlAxisCategoryType.xlTimeScale)
+            if (iscategory && Util.GetXmlAttrInt(axisNode, "CategoryType", (int)XlCategoryType.xlCategoryScale) == (int)XlCategoryType.xlTimeScale)
             {
                 axis.LabelStyle.IntervalType = XlUnitScale2IntervalType(Util.GetXmlAttrInt(axisNode, "BaseUnit", -1), axis.LabelStyle.IntervalType);
                 axis.MajorGrid.IntervalType = XlUnitScale2IntervalType(Util.GetXmlAttrInt(axisNode, "MajorUnitScale", -1), axis.MajorGrid.IntervalType);

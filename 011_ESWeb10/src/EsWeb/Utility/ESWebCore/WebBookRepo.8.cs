@@ -278,7 +278,7 @@ namespace EsWeb.Utility.ESWebCore
             int rowOpt;
             string fNameDisp = "";
             bool IsCalcuField, IsLockField, IsUnlockForCommitDataEx;
-            using (CLDBCommon.IESRecordset Rs = showData_getRs(ref t, flds, withmark, true, ref colStart, ref colCount))
+            using (CLDBCommon.IESRecordset Rs = showData_getRs(ref t, flds, withmark, true, ref colStart, ref colCount, ""))
             {
                 if (Rs.eof) return;
                 //返回数据中按竖排模式
@@ -340,7 +340,7 @@ namespace EsWeb.Utility.ESWebCore
                     {
                         continue;
                     }
-                    int bType = f.BaseType;
+                    int bType = (int)f.BaseType;
                     IsCalcuField = Pubfunc.f_itemExists(fNameDisp, formulaFlds, ",");
                     if (lockFlds.Length > 0)
                     {
@@ -807,7 +807,7 @@ namespace EsWeb.Utility.ESWebCore
                     if (oRule.TriggerList.Brcodes.Count > 0)
                     {
                         encBarcodes += (string.IsNullOrEmpty(encBarcodes) ? "" : ",") + string.Join(",", oRule.TriggerList.Brcodes);
-                        tabEncDepend += (string.IsNullOrEmpty(tabEncDepend) ? "" : ",") + string.Join(",", oRule.TriggerList.Brcodes.Select(BarcodeTabKey).Distinct());
+                        tabEncDepend += (string.IsNullOrEmpty(tabEncDepend) ? "" : ",") + string.Join(",", oRule.TriggerList.Brcodes.Select(t => t.Split('.')[0]).Distinct());
                     }
                 }
 
