@@ -803,7 +803,7 @@ namespace ES_Pub_Functions
                     string iniFile2 = iniFile;
                     if (iniFile == "")
                     {
-                        iniFile2 = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini");
+                        iniFile2 = System.IO.Path.Combine(AppDomain.CurrentDomain.RelativeSearchPath ?? AppDomain.CurrentDomain.BaseDirectory, "server.ini");
                     }
                     si.Read(iniFile2);
                     connInfo.loginInfo.sesId = "";
