@@ -92,7 +92,7 @@ public class ESDmDocLocal : ESDmBaseRepo
 			text += ");";
 			if (!this.m_oDba.ExecSql(ref text, null, null, false, null))
 			{
-				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ER_BOLibErr);
+				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ProgramErr);
 				result = false;
 			}
 			else
@@ -201,7 +201,7 @@ public class ESDmDocLocal : ESDmBaseRepo
 			IESRecordset iesrecordset = this.m_oDba.SelectTable("ES_DMDOC_LOCAL", "DOC_ID", cESParams, "DOC_ID desc", null, null, null);
 			if (iesrecordset == null)
 			{
-				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ER_BOLibErr);
+				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ProgramErr);
 				result = false;
 			}
 			else
@@ -256,7 +256,7 @@ public class ESDmDocLocal : ESDmBaseRepo
 			IESRecordset iesrecordset = this.m_oDba.SelectTable("ES_DMDOC_LOCAL", "LOCAL_PATH,CRC,CHECKOUT_KK,REVISION", cESParams, "CHECKOUT_KK desc", null, null, null);
 			if (iesrecordset == null)
 			{
-				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ER_BOLibErr);
+				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ProgramErr);
 				result = false;
 			}
 			else
@@ -313,7 +313,7 @@ public class ESDmDocLocal : ESDmBaseRepo
 			cESParams.SetInt(1, "USER_ID", iUserId, false, null);
 			if (!this.m_oDba.DeleteTable("ES_DMDOC_LOCAL", cESParams, null, null, null))
 			{
-				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ER_BOLibErr);
+				base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ProgramErr);
 				result = false;
 			}
 			else
@@ -328,7 +328,7 @@ public class ESDmDocLocal : ESDmBaseRepo
 				cESParams2.SetText(6, "CHECKOUT_KK", sLocalCheckOut_kk, false, false, null);
 				if (!this.m_oDba.InsertTable("ES_DMDOC_LOCAL", cESParams2, null, null, null))
 				{
-					base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ER_BOLibErr);
+					base.SetErr(this.m_oDba.errDescription, this.m_oDba.errNumber, CESEnum_ErrType.ProgramErr);
 					result = false;
 				}
 				else

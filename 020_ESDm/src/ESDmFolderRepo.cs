@@ -75,33 +75,33 @@ public class ESDmFolderRepo: BOSet
 		// columns; writes go to the table ES_DMFOLDER.
 		this.SetMainTable( "ES_DMFOLDER", "ES_V_DMFOLDER", "", "", "", "" );
 
-		AddFldInMain("FOLDER_ID", ESDataTypes.ESFInteger, "", "", 0, true, CESEnum_SysId.seidNone, 
+		AddFldInMain("FOLDER_ID", ESDataTypes.ESFInteger, "", "", 0, true, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
-		AddFldInMain("FOLDER_NAME", ESDataTypes.ESFChars, "", "", 256, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("FOLDER_NAME", ESDataTypes.ESFChars, "", "", 256, false, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
-		AddFldInMain("PARENT_FOLDER_ID", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("PARENT_FOLDER_ID", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
-		AddFldInMain("PATH_ID", ESDataTypes.ESFChars, "", "", 500, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("PATH_ID", ESDataTypes.ESFChars, "", "", 500, false, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
-		AddFldInMain("PATH_NAME", ESDataTypes.ESFChars, "", "", 1000, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("PATH_NAME", ESDataTypes.ESFChars, "", "", 1000, false, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
-		AddFldInMain("FOLDER_LEVEL", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("FOLDER_LEVEL", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
-		AddFldInMain("INHERIT_SUPER", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("INHERIT_SUPER", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.none, 
 			false, "", "", 0, false, true, "", false, false );
 
 
 		// The fields from here on are flagged differently from the stored columns above; SetBOObj_
 		// never writes them, so they are only read back from the view.
-		AddFldInMain("PARENT_FOLDER_NAME", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("PARENT_FOLDER_NAME", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.none, 
 			true, "", "", 0, false, true, "", false, false );
-		AddFldInMain("PARENT_PATH_ID", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("PARENT_PATH_ID", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.none, 
 			true, "", "", 0, false, true, "", false, false );
-		AddFldInMain("PARENT_PATH_NAME", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("PARENT_PATH_NAME", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.none, 
 			true, "", "", 0, false, true, "", false, false );
-		AddFldInMain("REPOSITORY_ID", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("REPOSITORY_ID", ESDataTypes.ESFInteger, "", "", 0, false, CESEnum_SysId.none, 
 			true, "", "", 0, false, true, "", false, false );
-		AddFldInMain("REPOSITORY_NAME", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.seidNone, 
+		AddFldInMain("REPOSITORY_NAME", ESDataTypes.ESFChars, "", "", 0, false, CESEnum_SysId.none, 
 			true, "", "", 0, false, true, "", false, false );
 
 		// A folder name must be unique among siblings, so the alternate key pairs FOLDER_NAME with
@@ -208,7 +208,7 @@ public class ESDmFolderRepo: BOSet
 		if (this.MainTable.RecordNum == 0)
 		{
 			// Unlike the lookup by ID, a missing path sets error 20011.
-			this.SetErr(DmRes.Format(DmRes.GetText("R1034", "文件夹{0}不存在"), new string[] { pathName }), 20011);
+			this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1034", "文件夹{0}不存在"), new string[] { pathName }), 20011);
 			return null;
 		}
 		ESDmFolder c = this.GetBOObj_(0);
@@ -523,7 +523,7 @@ public class ESDmFolderRepo: BOSet
 		// before the insert.
 		if (x.FolderId == 0)
 		{
-			x.FolderId = DBHelper.GetSysId(this.m_oDba, CESEnum_SysId.seidDmDirId);
+			x.FolderId = DBHelper.GetSysId(this.m_oDba, CESEnum_SysId.SysIdDmFolderId);
 		}
 		this.SetBOObj_(x);
 		if (!this.MainTable.Add2DB(-1))
@@ -686,7 +686,7 @@ public class ESDmFolderRepo: BOSet
 				// an error and returns false.
 				if (!rds.eof)
 				{
-					this.SetErr(DmRes.Format(DmRes.GetText("R1006", "文件夹{0}已经存在"), new string[] { x.FolderName }));
+					this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1006", "文件夹{0}已经存在"), new string[] { x.FolderName }));
 					return false;
 				}
 			}
@@ -738,13 +738,13 @@ public class ESDmFolderRepo: BOSet
 			}
 			if (isEmpty == false)
 			{
-				this.SetErr(DmRes.GetText("R1032", "文件夹内存在文档，不能删除文件夹。"));
+				this.SetErr(ResourceExternal.LoadResString("R1032", "文件夹内存在文档，不能删除文件夹。"));
 				return false;
 			}
 				  
 			// 先得到目录下面所有的文档，避免以下删除的时候因为没有权限而造成的逻辑数据错误
 			ESDmDocRepo docRep = new ESDmDocRepo();
-			docRep.ShareConnection(this);
+			docRep.JoinTransInner(this);
 			// Documents are collected before any rows are removed, so their file paths and log
 			// details are still available afterwards.
 			ESDmDocs delDocs = docRep.GetAllInFolderIncludeSubDir(folderId, false );
@@ -757,7 +757,7 @@ public class ESDmFolderRepo: BOSet
 			//  检查必须都可以删除
 			foreach(ESDmDoc d in delDocs)
 			{
-				if (!docRep.CheckIsDeleteable(d))
+				if (!docRep.docCheck(d))
 				{
 					this.SetErr(docRep.ErrInfo);
 					return false;
@@ -797,17 +797,17 @@ public class ESDmFolderRepo: BOSet
 
 			if (!isParentLog)
 			{
-				log = new ESDmLog(DmRes.GetText("R1041", "删除文件夹"), "", f.FolderId, CESENUM_DMLOG_OBJTYPE.esdmltFolder, CESENUM_DMLOG_OPTYPE.esdmltDelete,
-					DmRes.Format(DmRes.GetText("R1042", "删除文件夹{0}({1})"), new string[] { f.FolderName, f.PathName }), f.RepositoryId, f.PathId, "", 0);
+				log = new ESDmLog(ResourceExternal.LoadResString("R1041", "删除文件夹"), "", f.FolderId, CESENUM_DMLOG_OBJTYPE.kObjIsFolder, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete,
+					ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1042", "删除文件夹{0}({1})"), new string[] { f.FolderName, f.PathName }), f.RepositoryId, f.PathId, "", 0);
 			}
 
 			foreach (ESDmDoc d in delDocs)
 			{
-				log.DetailList.Add(d.DocId, CESENUM_DMLOG_OBJTYPE.esdmltDoc, CESENUM_DMLOG_OPTYPE.esdmltDelete,
-					DmRes.Format(DmRes.GetText("R1031", "删除文档:{0}({1})/{2}/{3}"), new string[] { d.DocName, d.FilenameUser, d.Version, d.PathName }), d.RepositoryId, d.PathId, "", d.Revision);
+				log.DetailList.Add(d.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete,
+					ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1031", "删除文档:{0}({1})/{2}/{3}"), new string[] { d.DocName, d.FilenameUser, d.Version, d.PathName }), d.RepositoryId, d.PathId, "", d.Revision);
 
 				//删除物理文件
-				docRep.DeletePhyFile(d.RepositoryId, d.RelativePhyPath);
+				docRep.deleteFile(d.RepositoryId, d.RelativePhyPath);
 			}
 
 			if (!isParentLog)
@@ -842,7 +842,7 @@ public class ESDmFolderRepo: BOSet
 		}
 		if (!auth.d)
 		{
-			this.SetErr(DmRes.Format(DmRes.GetText("R1035","您没有权限删除该文件夹"), new string[] { folderName }));
+			this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1035","您没有权限删除该文件夹"), new string[] { folderName }));
 			return false;
 		}
 		return true;

@@ -25,7 +25,7 @@ public class ESDmLogRepo : BOSet
         SetMainTable("ES_DMLOG", "", "", "", "", "");
         {
             //对应的字段 
-            AddFldInMain("LOG_ID", ESDataTypes.String, "", "", 20, isPK: true);
+            AddFldInMain("LOG_ID", ESDataTypes.String, "", "", 20, isPk: true);
             AddFldInMain("SES_ID", ESDataTypes.String, "", "", 20);
             AddFldInMain("LOG_DESC", ESDataTypes.String, "", "", 500);
             AddFldInMain("USER_ID", ESDataTypes.Int32, "", "", 0);
@@ -40,8 +40,8 @@ public class ESDmLogRepo : BOSet
         AddSubTable("ES_DMLOG_DETAIL");
         {
             //对应的字段 
-            AddFldInSub("ES_DMLOG_DETAIL", "LOG_ID", ESDataTypes.String, "", "", 20, isPK: true, isKeyFld: true);
-            AddFldInSub("ES_DMLOG_DETAIL", "LOG_NO", ESDataTypes.Int32, "", "", 0, isPK: true, isKeyFld: true);
+            AddFldInSub("ES_DMLOG_DETAIL", "LOG_ID", ESDataTypes.String, "", "", 20, isPk: true);
+            AddFldInSub("ES_DMLOG_DETAIL", "LOG_NO", ESDataTypes.Int32, "", "", 0, isPk: true);
             AddFldInSub("ES_DMLOG_DETAIL", "OBJECT_ID", ESDataTypes.Int32, "", "", 0);
             AddFldInSub("ES_DMLOG_DETAIL", "OBJECT_TYPE", ESDataTypes.Int32, "", "", 0);
             AddFldInSub("ES_DMLOG_DETAIL", "OP_TYPE", ESDataTypes.Int32, "", "", 0);
@@ -222,7 +222,7 @@ public class ESDmLogRepo : BOSet
 
         // A new id is drawn when the log is not yet stored or has an empty id, so a saved log
         // keeps its id.
-        if (x.ExistsInDB == false || x.LogId == "") x.LogId = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.DMLOG_HISTORY_LOG);
+        if (x.ExistsInDB == false || x.LogId == "") x.LogId = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdLogId);
 
         SetBOValues_(x);
         if (!MainTable.Add2DB())
@@ -274,8 +274,8 @@ public class ESDmLogRepo : BOSet
 
         foreach (ESDmLogDetail docHisItem in log.DetailList)
         {
-            if (!_logRep.Add(new ESLogItem(log.FuncName, docHisItem.OpSpec, CESEnum_AppNo.DM,
-                    CESEnum_LogType.INT,"")))
+            if (!_logRep.Add(new ESLogItem(log.FuncName, docHisItem.OpSpec, CESEnum_AppNo.ExcelClient,
+                    CESEnum_LogType.UserOperation,"")))
             {
                 SetErr(_logRep.ErrInfo);
                 return false;
@@ -313,8 +313,8 @@ public class ESDmLogRepo : BOSet
             // Both history joins apply only to document rows, so for other object types VER_EXISTS
             // falls back to 0; it is the revision found in history or in the current document,
             // else 0.
-            sSql += " left join ES_DMDOC_HISTORY c on c.DOC_ID = b.OBJECT_ID and c.REVISION=DOC_REVISION and b.OBJECT_TYPE=" + (int)CESENUM_DMLOG_OBJTYPE.DOC;
-            sSql += " left join ES_DMDOC d on d.DOC_ID = b.OBJECT_ID and d.REVISION=DOC_REVISION and b.OBJECT_TYPE=" + (int)CESENUM_DMLOG_OBJTYPE.DOC;
+            sSql += " left join ES_DMDOC_HISTORY c on c.DOC_ID = b.OBJECT_ID and c.REVISION=DOC_REVISION and b.OBJECT_TYPE=" + (int)CESENUM_DMLOG_OBJTYPE.kObjIsDoc;
+            sSql += " left join ES_DMDOC d on d.DOC_ID = b.OBJECT_ID and d.REVISION=DOC_REVISION and b.OBJECT_TYPE=" + (int)CESENUM_DMLOG_OBJTYPE.kObjIsDoc;
             sSql += " where b.LOG_ID = a.LOG_ID";
             // On these engines ISNULL is swapped for COALESCE before any filter text is appended,
             // so the filter clauses must not use ISNULL themselves.
@@ -326,11 +326,11 @@ public class ESDmLogRepo : BOSet
             // log detail row, ignoring objectId.
             switch (objectType)
             {
-                case CESENUM_DMLOG_OBJTYPE.REPOSITORY:
+                case CESENUM_DMLOG_OBJTYPE.kObjIsRepository:
                     oParams.SetInt(0, "REPOSITORY_ID", objectId);
                     sSql += " and b.REPOSITORY_ID = ?";
                     break;
-                case CESENUM_DMLOG_OBJTYPE.FOLDER:
+                case CESENUM_DMLOG_OBJTYPE.kObjIsFolder:
                     oParams.SetInt(0, "FOLDER_ID", objectId);
                     if (m_oDba.DBMSType == DBMSTypes.MSSql || m_oDba.DBMSType == DBMSTypes.Sybase)
                     {
@@ -344,7 +344,7 @@ public class ESDmLogRepo : BOSet
                         sSql += " and exists (select 1 from ES_DMFOLDER c where c.FOLDER_ID = ? and b.PATH_ID like CONCAT(c.PATH_ID,'%'))";
                     }
                     break;
-                case CESENUM_DMLOG_OBJTYPE.DOC:
+                case CESENUM_DMLOG_OBJTYPE.kObjIsDoc:
                     oParams.SetInt(0, "OBJECT_ID", objectId);
                     // The parameters are positional, so index 0 and 1 must follow the order of the
                     // two question marks in the clause.

@@ -30,7 +30,7 @@ public class ESDmRepository : BOSet
 	{
 		base.Connect(st);
 		m_oNfs.Connect(st);
-		m_oFolderRepo.Connect(this);
+		m_oFolderRepo.JoinTrans(this);
 		m_oAuthorityRepo.JoinTransWith(this);
 		m_oDmLogRepo.Connect(st);
 	}
@@ -51,28 +51,28 @@ public class ESDmRepository : BOSet
 		// FOLDER_ID and NAME are both declared as alternate keys below, and ES_DMMANAGE rows are
 		// removed along with their repository through the foreign key at the end.
 		this.SetMainTable("ES_DMREPOSITORY", "", "", "", "", "");
-		this.AddFldInMain("REPOSITORY_ID", ESDataTypes.ESInt, "", "", 0, true, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("FOLDER_ID", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("NAME", ESDataTypes.ESString, "", "", 256, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("SERVER", ESDataTypes.ESString, "", "", 256, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("PORT", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("WinUser", ESDataTypes.ESString, "", "", 50, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("WinUserPwd", ESDataTypes.ESString, "", "", 50, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("PHYPATH", ESDataTypes.ESString, "", "", 256, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("REPOSITORY_DESC", ESDataTypes.ESString, "", "", 500, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("CREATOR_ID", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("CREATOR_NAME", ESDataTypes.ESString, "", "", 50, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("CREATE_TIME", ESDataTypes.ESDateTime, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("HistoryPart", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("HistoryRecords", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("ClearTempFile", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
-		this.AddFldInMain("SetFileReadOnly", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.ESMaxSysId, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("REPOSITORY_ID", ESDataTypes.ESInt, "", "", 0, true, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("FOLDER_ID", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("NAME", ESDataTypes.ESString, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("SERVER", ESDataTypes.ESString, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("PORT", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("WinUser", ESDataTypes.ESString, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("WinUserPwd", ESDataTypes.ESString, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("PHYPATH", ESDataTypes.ESString, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("REPOSITORY_DESC", ESDataTypes.ESString, "", "", 500, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("CREATOR_ID", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("CREATOR_NAME", ESDataTypes.ESString, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("CREATE_TIME", ESDataTypes.ESDateTime, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("HistoryPart", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("HistoryRecords", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("ClearTempFile", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
+		this.AddFldInMain("SetFileReadOnly", ESDataTypes.ESInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", false, false);
 		this.MainTable.AddAk("FOLDER_ID", 0);
 		this.MainTable.AddAk("NAME", 0);
-		this.AddSubTable("ES_DMMANAGE", "", "", "", false, Enum_SaveAction.Save_None, Enum_RelaType.Enum_1_n, "", "");
-		this.AddFldInSub("ES_DMMANAGE", "REPOSITORY_ID", ESDataTypes.ESInt, "", "", 0, true, CESEnum_SysId.ESMaxSysId, false, "", true, "", false, false, false);
-		this.AddFldInSub("ES_DMMANAGE", "USER_ID", ESDataTypes.ESInt, "", "", 0, true, CESEnum_SysId.ESMaxSysId, false, "", true, "", false, false, false);
-		this.AddFk("ES_DMMANAGE", "REPOSITORY_ID", "REPOSITORY_ID", Enum_DelAction.DEL_DELETE, Enum_DelAction.DEL_NULL);
+		this.AddSubTable("ES_DMMANAGE", "", "", "", false, Enum_SaveAction.none, Enum_RelaType.One2Many, "", "");
+		this.AddFldInSub("ES_DMMANAGE", "REPOSITORY_ID", ESDataTypes.ESInt, "", "", 0, true, CESEnum_SysId.none, false, "", true, "", false, false, false);
+		this.AddFldInSub("ES_DMMANAGE", "USER_ID", ESDataTypes.ESInt, "", "", 0, true, CESEnum_SysId.none, false, "", true, "", false, false, false);
+		this.AddFk("ES_DMMANAGE", "REPOSITORY_ID", "REPOSITORY_ID", Enum_DelAction.cascade, Enum_DelAction.none);
 	}
 
 	/// <summary>
@@ -82,7 +82,7 @@ public class ESDmRepository : BOSet
 	/// </summary>
 	private void senFld_(ESDm x, int curRow = 0)
 	{
-		this.MainTable.SetFldValue("REPOSITORY_ID", x.RepositoryId, x.RepositoryId_0, curRow, null, Enum_FldValueState.FldValueState_Changed, true, false);
+		this.MainTable.SetFldValue("REPOSITORY_ID", x.RepositoryId, x.RepositoryId_0, curRow, null, Enum_FldValueState.normal, true, false);
 		this.MainTable.SetFldValue("FOLDER_ID", x.FolderId, curRow);
 		this.MainTable.SetFldValue("NAME", x.Name, curRow);
 		this.MainTable.SetFldValue("SERVER", x.Server, curRow);
@@ -284,10 +284,10 @@ public class ESDmRepository : BOSet
 		// row below needs it.
 		if (x.RepositoryId == 0)
 		{
-			x.RepositoryId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.CESSYS_ID_ES_DMREPOSITORY, 1);
+			x.RepositoryId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdDmRepoId, 1);
 		}
 		int folderId = 0;
-		if (!m_oFolderRepo.SaveRepositoryFolder(x.Name, ref folderId))
+		if (!m_oFolderRepo.CreateFolder_(x.Name, ref folderId))
 		{
 			SetErr(m_oFolderRepo.ErrInfo);
 			return false; ;
@@ -365,8 +365,8 @@ public class ESDmRepository : BOSet
 			}
 			// The log entry is built here and handed to the folder delete, but it is saved only
 			// after the commit.
-			ESDmLog dmLog = new ESDmLog(LangTable.TranslateJson("R1050", ""), "", repositoryId, CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DMREP
-				, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_DELETE, LangTable.TranslateJson_Replace("R1051", "", pre.Name), repositoryId,
+			ESDmLog dmLog = new ESDmLog(ResourceExternal.LoadResString("R1050", ""), "", repositoryId, CESENUM_DMLOG_OBJTYPE.kObjIsRepository
+				, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete, ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1051", ""), pre.Name), repositoryId,
 			 "." + pre.FolderId + ".");
 			if (!m_oFolderRepo.Delete(pre.FolderId, dmLog))
 			{
@@ -418,9 +418,9 @@ public class ESDmRepository : BOSet
 	private bool save_notNew_testConn_(ESDm x)
 	{
 		string space = "";
-		if (!m_oNfs.getSpace(x.Server, x.Port, x.WinUser, x.WinUserPwd, ref space))
+		if (!m_oNfs.getSpace(x.Server, (short)x.Port, x.WinUser, x.WinUserPwd, ref space))
 		{
-			SetErr(m_oNfs.ErrInfo);
+			SetErr(m_oNfs.errDescription);
 			return false;
 		}
 		return true;
@@ -458,7 +458,7 @@ public class ESDmRepository : BOSet
 			{
 				return true;
 			}
-			SetErr(LangTable.TranslateJson_Replace("R1044", "", x.Phypath));
+			SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1044", ""), x.Phypath));
 			return false;
 		}
 	}
@@ -471,22 +471,22 @@ public class ESDmRepository : BOSet
 	{
 		if (!m_oNfs.Mk(x.Server, x.Port, x.WinUser, x.WinUserPwd, x.Phypath, ""))
 		{
-			SetErr(m_oNfs.ErrInfo);
+			SetErr(m_oNfs.errDescription);
 			return false;
 		}
 		if (!m_oNfs.Mk(x.Server, x.Port, x.WinUser, x.WinUserPwd, x.Phypath, "trunk"))
 		{
-			SetErr(m_oNfs.ErrInfo);
+			SetErr(m_oNfs.errDescription);
 			return false;
 		}
 		if (!m_oNfs.Mk(x.Server, x.Port, x.WinUser, x.WinUserPwd, x.Phypath, "history"))
 		{
-			SetErr(m_oNfs.ErrInfo);
+			SetErr(m_oNfs.errDescription);
 			return false;
 		}
 		if (!m_oNfs.Mk(x.Server, x.Port, x.WinUser, x.WinUserPwd, x.Phypath, "baseline"))
 		{
-			SetErr(m_oNfs.ErrInfo);
+			SetErr(m_oNfs.errDescription);
 			return false;
 		}
 		return true;
@@ -496,23 +496,23 @@ public class ESDmRepository : BOSet
 	{
 		if (isNew)
 		{
-			DmLogHelper.SaveNewLog(st, LangTable.TranslateJson("R1045", "")
+			DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1045", "")
 			, "", x.RepositoryId,
-			CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DMREP, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_ADD,
-			LangTable.TranslateJson_Replace("R1046", "", x.Name), x.RepositoryId,
+			CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpAdd,
+			ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1046", ""), x.Name), x.RepositoryId,
 			 "." + x.FolderId + ".");
 			return;
 		}
 		// For a rename, the R1048 text is added so the message can carry both the old and the new
 		// name.
-		string desc = LangTable.TranslateJson("R1047", "");
+		string desc = ResourceExternal.LoadResString("R1047", "");
 		if (x.Name != x.Name_0)
 		{
-			desc += LangTable.TranslateJson("R1048", "");
+			desc += ResourceExternal.LoadResString("R1048", "");
 		}
-		desc = LangTable.TranslateJson_Replace(desc, "", x.Name_0, x.Name);
-		DmLogHelper.SaveNewLog(st, LangTable.TranslateJson("R1049", ""), "", x.RepositoryId,
-			 CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DMREP, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_EDIT,
+		desc = ResourceExternal.ErrMsg(ResourceExternal.LoadResString(desc, ""), x.Name_0, x.Name);
+		DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1049", ""), "", x.RepositoryId,
+			 CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpUpdate,
 			desc, x.RepositoryId, "." + x.FolderId + ".");
 	}
 
@@ -598,14 +598,14 @@ public class ESDmRepository : BOSet
 			}
 			if (!m_oNfs.backRepository(repositoryId, dir, withHis))
 			{
-				SetErr(m_oNfs.ErrInfo);
+				SetErr(m_oNfs.errDescription);
 				return false;
 			}
 			ESDm pre = GetOne(repositoryId);
-			DmLogHelper.SaveNewLog(st, LangTable.TranslateJson("R1061", ""), ""
+			DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1061", ""), ""
 			, repositoryId,
-			CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DMREP, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_BACKUP,
-			LangTable.TranslateJson_Replace("R1062", "", pre.Name, dir), repositoryId,
+			CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpBackUp,
+			ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1062", ""), pre.Name, dir), repositoryId,
 			 "." + pre.FolderId + ".");
 
 			return true;
@@ -641,9 +641,9 @@ public class ESDmRepository : BOSet
 			totalSize += size;
 		}
 		string state = "";
-		if (!m_oNfs.getSpace(server, port, winUser, winUserPwd, ref state))
+		if (!m_oNfs.getSpace(server, (short)port, winUser, winUserPwd, ref state))
 		{
-			SetErr(m_oNfs.ErrInfo);
+			SetErr(m_oNfs.errDescription);
 			return false;
 		}
 		XmlDocument returnDoc = new XmlDocument();
@@ -684,7 +684,7 @@ public class ESDmRepository : BOSet
 		// freeSpace is divided by 1024 to bring it to the same unit as totalSize.
 		if (freeSpace / 1024 < totalSize)
 		{
-			SetErr(LangTable.TranslateJson_Replace("R1060", "", dir));
+			SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1060", ""), dir));
 			return false;
 		}
 		return true;
@@ -702,7 +702,7 @@ public class ESDmRepository : BOSet
 			}
 			if (!m_oNfs.copyOnRepository(repositoryId, dir, withHis))
 			{
-				SetErr(m_oNfs.ErrInfo);
+				SetErr(m_oNfs.errDescription);
 				return false;
 			}
 			return true;
@@ -727,7 +727,7 @@ public class ESDmRepository : BOSet
 			}
 			if (!m_oNfs.copyToRepository(repositoryId, dir, withHis))
 			{
-				SetErr(m_oNfs.ErrInfo);
+				SetErr(m_oNfs.errDescription);
 				return false;
 			}
 			return true;
@@ -749,9 +749,9 @@ public class ESDmRepository : BOSet
 			{
 				return false;
 			}
-			if (!m_oNfs.UploadRepository(repositoryId, server, port, winUser, winUserPwd, dir, withHis))
+			if (!m_oNfs.UploadRepository(repositoryId, server, (short)port, winUser, winUserPwd, dir, withHis))
 			{
-				SetErr(m_oNfs.ErrInfo);
+				SetErr(m_oNfs.errDescription);
 				return false;
 			}
 			return true;
@@ -796,10 +796,10 @@ public class ESDmRepository : BOSet
 					return false;
 				}
 			}
-			DmLogHelper.SaveNewLog(st, LangTable.TranslateJson("R1069", "文档库-转移")
+			DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1069", "文档库-转移")
 			, "", x.RepositoryId,
-			CESENUM_DMLOG_OBJTYPE.DMLOG_OBJTYPE_DMREP, CESENUM_DMLOG_OPTYPE.DMLOG_OPTYPE_MOVE,
-			LangTable.TranslateJson_Replace("R1070", "", x.Name, x.Server, x.Phypath), x.RepositoryId,
+			CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpTransfer,
+			ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1070", ""), x.Name, x.Server, x.Phypath), x.RepositoryId,
 			 "." + x.FolderId + ".");
 			return CommitTrans(ref isAutoBeginTrans);
 		}

@@ -143,7 +143,7 @@ public class ESDmOnlineRepo : BOSet
 
         if (base.MainTable.RecordNum == 0)
         {
-            base.SetErr(LangHelper.GetText("R1075", "请先配置云文档接口参数"));
+            base.SetErr(ResourceExternal.LoadResString("R1075", "请先配置云文档接口参数"));
             return null;
         }
 
@@ -203,7 +203,7 @@ public class ESDmOnlineRepo : BOSet
             var webUrl = home.ESWebUrl;
             if (string.IsNullOrEmpty(webUrl))
             {
-                base.SetErr(LangHelper.GetText("1076", "请先到系统管理中设置ESWeb地址"));
+                base.SetErr(ResourceExternal.LoadResString("1076", "请先到系统管理中设置ESWeb地址"));
                 return false;
             }
 
@@ -221,24 +221,24 @@ public class ESDmOnlineRepo : BOSet
             //然后验证原数据。
             if(string.IsNullOrEmpty( plat.Url))
             {
-                base.SetErr(LangHelper.GetText("1077", "请先设置云文档Url"));
+                base.SetErr(ResourceExternal.LoadResString("1077", "请先设置云文档Url"));
                 return false;
             }
 
             if (string.IsNullOrEmpty(plat.AppKey))
             {
-                base.SetErr(LangHelper.GetText("1078", "请先设置云文档AppKey"));
+                base.SetErr(ResourceExternal.LoadResString("1078", "请先设置云文档AppKey"));
                 return false;
             }
             if (string.IsNullOrEmpty(plat.AppSecret))
             {
-                base.SetErr(LangHelper.GetText("1079", "请先设置云文档AppSecret"));
+                base.SetErr(ResourceExternal.LoadResString("1079", "请先设置云文档AppSecret"));
                 return false;
             }
 
             if(string.IsNullOrEmpty(plat.Account))
             {
-                base.SetErr(LangHelper.GetText("1080", "请先设置云文档Account"));
+                base.SetErr(ResourceExternal.LoadResString("1080", "请先设置云文档Account"));
                 return false;
             }
 
@@ -271,8 +271,8 @@ public class ESDmOnlineRepo : BOSet
             var doc = docRepo.GetOne(docId, false);
             if (doc != null)
             {
-                DmLogHelper.SaveNewLog(this.st, LangHelper.GetText("R1081", ""), (resp.Errcode == 0 ? "" : resp.Errmsg), doc.DocId, CESENUM_DMLOG_OBJTYPE.DOC, CESENUM_DMLOG_OPTYPE.RvwRdOnline,
-            LangHelper.Format(LangHelper.GetText("R1082", "云文档打开 @ ( @ ), 版本号:  @ , 路径:  @"),
+                DmLogHelper.SaveNewLog(this.st, ResourceExternal.LoadResString("R1081", ""), (resp.Errcode == 0 ? "" : resp.Errmsg), doc.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpOnlineOpen,
+            ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1082", "云文档打开 @ ( @ ), 版本号:  @ , 路径:  @"),
                 new string[] { doc.DocName, doc.FilenameUser, doc.Version, doc.PathName }), doc.RepositoryId, doc.PathId, "", doc.Revision);
             }
 

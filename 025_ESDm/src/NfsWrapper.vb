@@ -39,6 +39,11 @@ Public Class NfsWrapper
             Return Me.m_err.ErrDescription
         End Get
     End Property
+    Public ReadOnly Property dataPort As Integer
+        Get
+            Return m_oNfsCmd.DataPort
+        End Get
+    End Property
     Public ReadOnly Property source() As String
         Get
             Return Me.m_err.Source

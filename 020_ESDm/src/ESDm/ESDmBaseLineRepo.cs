@@ -61,11 +61,11 @@ using CLDBCommon;
         {
             base.SetMainTable("ES_DMBASELINE", "", "", "", "", "");
 
-            base.AddFldInMain("BASELINE_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("REPOSITORY_ID", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("BASELINE_NAME", ESDataTypes.Varchar, "", "", 50, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("CREATE_TIME", ESDataTypes.DateTime, "", "", 0, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("DESCRIPTION", ESDataTypes.Varchar, "", "", 500, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
+            base.AddFldInMain("BASELINE_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("REPOSITORY_ID", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("BASELINE_NAME", ESDataTypes.Varchar, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("CREATE_TIME", ESDataTypes.DateTime, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("DESCRIPTION", ESDataTypes.Varchar, "", "", 500, false, CESEnum_SysId.none, false, "", "", 0, false, true);
 
             // A baseline name must be unique within one repository; the same name may appear in
             // different repositories.
@@ -75,31 +75,31 @@ using CLDBCommon;
             //文件夹
             //基线文件夹结构
             //基本和数据仓库文件夹结构一致
-            base.AddSubTable("ES_DMBASELINE_FOLDER", "", "", "", false, Enum_SaveAction.UpdateDBBeforeSave, Enum_RelaType.ParenetChildStrict, "", "");
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "BASELINE_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "FOLDER_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "FOLDER_NAME", ESDataTypes.Varchar, "", "", 256, false, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "PARENT_FOLDER_ID", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "PATH_ID", ESDataTypes.Varchar, "", "", 500, false, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "PATH_NAME", ESDataTypes.Varchar, "", "", 1000, false, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_FOLDER", "FOLDER_LEVEL", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", true);
+            base.AddSubTable("ES_DMBASELINE_FOLDER", "", "", "", false, Enum_SaveAction.add_upd, Enum_RelaType.One2Many, "", "");
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "BASELINE_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "FOLDER_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "FOLDER_NAME", ESDataTypes.Varchar, "", "", 256, false, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "PARENT_FOLDER_ID", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "PATH_ID", ESDataTypes.Varchar, "", "", 500, false, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "PATH_NAME", ESDataTypes.Varchar, "", "", 1000, false, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_FOLDER", "FOLDER_LEVEL", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", true);
 
             // Deleting a baseline cascades to its snapshot folders, and the same holds for the
             // documents, links and dependencies declared below.
-            base.AddFk("ES_DMBASELINE_FOLDER", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.SetNull, Enum_DelAction.Cascade);
+            base.AddFk("ES_DMBASELINE_FOLDER", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.setnull, Enum_DelAction.cascade);
 
             //Doc
-            base.AddSubTable("ES_DMBASELINE_DOCS", "", "", "", false, Enum_SaveAction.UpdateDBBeforeSave, Enum_RelaType.ParenetChildStrict, "", "");
-            base.AddFldInSub("ES_DMBASELINE_DOCS", "BASELINE_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_DOCS", "DOC_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.Null, false, "", true);
-            base.AddFldInSub("ES_DMBASELINE_DOCS", "REVISION", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", true);
-            base.AddFk("ES_DMBASELINE_DOCS", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.SetNull, Enum_DelAction.Cascade);
+            base.AddSubTable("ES_DMBASELINE_DOCS", "", "", "", false, Enum_SaveAction.add_upd, Enum_RelaType.One2Many, "", "");
+            base.AddFldInSub("ES_DMBASELINE_DOCS", "BASELINE_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_DOCS", "DOC_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.none, false, "", true);
+            base.AddFldInSub("ES_DMBASELINE_DOCS", "REVISION", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            base.AddFk("ES_DMBASELINE_DOCS", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.setnull, Enum_DelAction.cascade);
 
 
             // These two tables have no field mapping here. They are registered only so that
             // deleting a baseline cascades to their rows.
-            base.AddFk("ES_DMBASELINE_DOC_LINK", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.SetNull, Enum_DelAction.Cascade);
-            base.AddFk("ES_DMBASELINE_DOC_DEPEND", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.SetNull, Enum_DelAction.Cascade);
+            base.AddFk("ES_DMBASELINE_DOC_LINK", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.setnull, Enum_DelAction.cascade);
+            base.AddFk("ES_DMBASELINE_DOC_DEPEND", "BASELINE_ID", "BASELINE_ID", Enum_DelAction.setnull, Enum_DelAction.cascade);
         }
 
         protected override void GetBO_()
@@ -235,7 +235,7 @@ using CLDBCommon;
 
                 // The id is allocated before any row is filled, because every sub-row and both
                 // INSERT...SELECT statements carry it.
-                bl.BaseLineId = DBHelper.GetSysId(this.dba, CESEnum_SysId.DMBASELINE, 1);
+                bl.BaseLineId = DBHelper.GetSysId(this.dba, CESEnum_SysId.SysIdDmBaseLineId, 1);
 
                 #region 基线表结构和数据仓库一样
                 SetMainFld(bl);
@@ -262,7 +262,7 @@ using CLDBCommon;
 
                 // Only the current state of each document is captured, each with its revision at
                 // this moment.
-                var docs = this.m_docRepo.GetAll(CESENUM_DMDOCS_FILTER.StateCurrent, bl.RepositoryId, false);
+                var docs = this.m_docRepo.GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterRepositoryId, bl.RepositoryId, false);
                 // The index restarts at 0 because the document rows live in a separate sub-table
                 // buffer from the folder rows.
                 fldIndex = 0;
@@ -336,7 +336,7 @@ using CLDBCommon;
 
                 // Runs after commit. A logging failure does not undo a baseline that is already
                 // committed.
-                SaveLog(bl, CESENUM_DMLOG_OPTYPE.CreateRecord);
+                SaveLog(bl, CESENUM_DMLOG_OPTYPE.kDmLogOpAdd);
 
                 return true;
             }
@@ -382,7 +382,7 @@ using CLDBCommon;
                     return false;
                 }
 
-                SaveLog(bl, CESENUM_DMLOG_OPTYPE.DeleteRecord);
+                SaveLog(bl, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete);
 
                 return true;
             }
@@ -407,20 +407,20 @@ using CLDBCommon;
         {
             string funcName;
             string opSpec;
-            if (op == CESENUM_DMLOG_OPTYPE.CreateRecord)
+            if (op == CESENUM_DMLOG_OPTYPE.kDmLogOpAdd)
             {
-                funcName = RM.GetString("R1002", "");
-                string specFormat = RM.GetString("R1003", "");
-                opSpec = RM.Format(specFormat, new string[] { baseLine.BaseLineName });
+                funcName = ResourceExternal.LoadResString("R1002", "");
+                string specFormat = ResourceExternal.LoadResString("R1003", "");
+                opSpec = ResourceExternal.ErrMsg(specFormat, new string[] { baseLine.BaseLineName });
             }
             else
             {
-                funcName = RM.GetString("R1004", "");
-                string specFormat = RM.GetString("R1005", "");
-                opSpec = RM.Format(specFormat, new string[] { baseLine.BaseLineName });
+                funcName = ResourceExternal.LoadResString("R1004", "");
+                string specFormat = ResourceExternal.LoadResString("R1005", "");
+                opSpec = ResourceExternal.ErrMsg(specFormat, new string[] { baseLine.BaseLineName });
             }
             DmLogHelper.SaveNewLog(base.st, funcName, "", baseLine.BaseLineId
-                , CESENUM_DMLOG_OBJTYPE.BaseLine, op, opSpec, baseLine.RepositoryId, "", "", 0);
+                , CESENUM_DMLOG_OBJTYPE.kObjIsBaseLine, op, opSpec, baseLine.RepositoryId, "", "", 0);
         }
 
         /// <summary>

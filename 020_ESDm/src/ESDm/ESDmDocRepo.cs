@@ -67,92 +67,92 @@ using System.IO;
             // joins and are not written back.
             this.SetMainTable("ES_DMDOC", "ES_v_DMDOC", "", "", "", "");
             //定义字段
-            this.AddFldInMain("DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("REVISION", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("REPOSITORY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("FOLDER_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("DOC_NAME", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("FILENAME_USER", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("PHYURL", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("VERSION", ESDataTypes.CESDataText, "", "", 20, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CAXDOCTYPE", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("OPERATOR_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("OPERATOR_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("OPERATE_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("SIZE_G", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("SIZE_M", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("SIZE_B", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CRC", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("STATE", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("EXT", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CHECKOUT_BY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CHECKOUT_BY_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CHECKOUT_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CREATOR_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CREATOR_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CREATE_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CHECKOUT_COMPUTER_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CHECKOUT_COMPUTER_IP", ESDataTypes.CESDataText, "", "", 1000, false, CESEnum_SysId.NULL, false, "", "", 0);
-            this.AddFldInMain("CHECKOUT_KK", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", "", 0);
+            this.AddFldInMain("DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("REVISION", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("REPOSITORY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("FOLDER_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("DOC_NAME", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("FILENAME_USER", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("PHYURL", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("VERSION", ESDataTypes.CESDataText, "", "", 20, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CAXDOCTYPE", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("OPERATOR_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("OPERATOR_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("OPERATE_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("SIZE_G", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("SIZE_M", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("SIZE_B", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CRC", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("STATE", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("EXT", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CHECKOUT_BY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CHECKOUT_BY_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CHECKOUT_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CREATOR_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CREATOR_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CREATE_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CHECKOUT_COMPUTER_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CHECKOUT_COMPUTER_IP", ESDataTypes.CESDataText, "", "", 1000, false, CESEnum_SysId.none, false, "", "", 0);
+            this.AddFldInMain("CHECKOUT_KK", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0);
             //因左关联增加的字段
-            this.AddFldInMain("PATH_ID", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("PATH_NAME", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("FOLDER_NAME", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("REPOSITORY_NAME", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("FILE_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("REPOSITORY_PHYPATH", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("SERVER", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
-            this.AddFldInMain("PORT", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, true, "", "", 0);
+            this.AddFldInMain("PATH_ID", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("PATH_NAME", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("FOLDER_NAME", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("REPOSITORY_NAME", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("FILE_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("REPOSITORY_PHYPATH", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("SERVER", ESDataTypes.CESDataText, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
+            this.AddFldInMain("PORT", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, true, "", "", 0);
 
             //定义唯一性
             this.MainTable.AddAk("PHYURL");
             this.MainTable.AddAk("FOLDER_ID,FILENAME_USER");
 
-            this.AddSubTable("ES_DMDOC_HISTORY", "", "", "", false, BOSet.Enum_SaveAction.Logic, BOSet.Enum_RelaType.D, "", "");
+            this.AddSubTable("ES_DMDOC_HISTORY", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
             //主键
-            this.AddFldInSub("ES_DMDOC_HISTORY", "FILE_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "REVISION", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "REPOSITORY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "FOLDER_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "DOC_NAME", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "FILENAME_USER", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "PHYURL", ESDataTypes.CESDataText, "", "", 500, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "VERSION", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "CAXDOCTYPE", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "COMMITBY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "COMMITBY_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "COMMIT_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "SIZE_G", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "SIZE_M", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "SIZE_B", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "CRC", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "FILE_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "REVISION", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "REPOSITORY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "FOLDER_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "DOC_NAME", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "FILENAME_USER", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "PHYURL", ESDataTypes.CESDataText, "", "", 500, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "VERSION", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "CAXDOCTYPE", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "COMMITBY_ID", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "COMMITBY_NAME", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "COMMIT_TIME", ESDataTypes.CESDataDate, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "SIZE_G", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "SIZE_M", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "SIZE_B", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "CRC", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", true, "", false, false);
             //以上为数据库表原始字段
             //以下为SQLServer数据库视图(ES_v_DMHis_All_SqlServer)补充字段
-            this.AddFldInSub("ES_DMDOC_HISTORY", "PATH_NAME", ESDataTypes.CESDataText, "", "", 1000, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "REPOSITORY_NAME", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "REPOSITORY_PHYPATH", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "SERVER", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "PORT", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "WinUser", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_HISTORY", "WinUserPwd", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "PATH_NAME", ESDataTypes.CESDataText, "", "", 1000, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "REPOSITORY_NAME", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "REPOSITORY_PHYPATH", ESDataTypes.CESDataText, "", "", 256, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "SERVER", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "PORT", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "WinUser", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_HISTORY", "WinUserPwd", ESDataTypes.CESDataText, "", "", 50, false, CESEnum_SysId.none, false, "", true, "", false, false);
 
             //add Ak
             this.AddAk("ES_DMDOC_HISTORY", "DOC_ID,REVISION");
 
-            this.AddSubTable("ES_DMDOC_LINK", "", "", "", false, BOSet.Enum_SaveAction.Logic, BOSet.Enum_RelaType.D, "", "");
+            this.AddSubTable("ES_DMDOC_LINK", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
             //主键
-            this.AddFldInSub("ES_DMDOC_LINK", "DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_LINK", "LINKTO_DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_LINK", "DEPENDON", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_LINK", "DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_LINK", "LINKTO_DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_LINK", "DEPENDON", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
 
-            this.AddSubTable("ES_DMDOC_RC", "", "", "", false, BOSet.Enum_SaveAction.Logic, BOSet.Enum_RelaType.D, "", "");
+            this.AddSubTable("ES_DMDOC_RC", "", "", "", false, BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
             //主键
-            this.AddFldInSub("ES_DMDOC_RC", "RC_ID", ESDataTypes.CESDataText, "", "", 20, true, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_RC", "DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_RC", "CAXFORM", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_RC", "REVISION", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
-            this.AddFldInSub("ES_DMDOC_RC", "RT_ID", ESDataTypes.CESDataText, "", "", 20, false, CESEnum_SysId.NULL, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_RC", "RC_ID", ESDataTypes.CESDataText, "", "", 20, true, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_RC", "DOC_ID", ESDataTypes.CESDataInteger, "", "", 0, true, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_RC", "CAXFORM", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_RC", "REVISION", ESDataTypes.CESDataInteger, "", "", 0, false, CESEnum_SysId.none, false, "", true, "", false, false);
+            this.AddFldInSub("ES_DMDOC_RC", "RT_ID", ESDataTypes.CESDataText, "", "", 20, false, CESEnum_SysId.none, false, "", true, "", false, false);
         }
 
         protected override void GetBO_()
@@ -170,7 +170,7 @@ using System.IO;
         //对部分主表字段赋值
         private void dtoDm(ESDmDoc x, int row = 0)
         {
-            base.MainTable.SetFldValue("DOC_ID", x.DocId, x.DocId_0, row);
+            base.MainTable.SetFldValue("DOC_ID", x.DocId, x.OriginalDocId, row);
             base.MainTable.SetFldValue("REVISION", x.Revision, row);
             base.MainTable.SetFldValue("REPOSITORY_ID", x.RepositoryId, row);
             base.MainTable.SetFldValue("FOLDER_ID", x.FolderId, row);
@@ -204,7 +204,7 @@ using System.IO;
         {
             BOTable hisTable = base.SubTable("ES_DMDOC_HISTORY"); //历史表
             // Each history row takes a fresh FILE_ID from the HISTORY sequence.
-            hisTable.SetFldValue("FILE_ID", DBHelper.GetSysId(base.dba, CESEnum_SysId.HISTORY, 1), index);
+            hisTable.SetFldValue("FILE_ID", DBHelper.GetSysId(base.dba, CESEnum_SysId.SysIdDmFileId, 1), index);
             hisTable.SetFldValue("DOC_ID", x.DocId, index);
             hisTable.SetFldValue("REVISION", x.Revision, index);
             hisTable.SetFldValue("REPOSITORY_ID", x.RepositoryId, index);
@@ -255,8 +255,8 @@ using System.IO;
             ESDmDoc x = new ESDmDoc();
             x.ExistsInDB = true;
             x.DocId = base.MainTable.GetFldValue<int>("DOC_ID", row, false);
-            // DocId_0 holds the id as loaded. dtoDm passes it with DocId when writing the key.
-            x.DocId_0 = x.DocId;
+            // OriginalDocId holds the id as loaded. dtoDm passes it with DocId when writing the key.
+            x.OriginalDocId = x.DocId;
             x.Revision = base.MainTable.GetFldValue<int>("REVISION", row, false);
             x.RepositoryId = base.MainTable.GetFldValue<int>("REPOSITORY_ID", row, false);
             x.FolderId = base.MainTable.GetFldValue<int>("FOLDER_ID", row, false);
@@ -323,7 +323,7 @@ using System.IO;
                 if (x.DocId == 0)
                 {
                     //得到下一个文档的自增的ID
-                    x.DocId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.DOC, 1);
+                    x.DocId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdDmDocId, 1);
                 }
                 // New documents always start at revision 1, and Version is the revision number as
                 // text.
@@ -371,9 +371,9 @@ using System.IO;
                 }
 
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1020", ""), ""
-                  , x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_ADD
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1021", ""), new string[] { x.DocName, x.FilenameUser, x.PathName })
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1020", ""), ""
+                  , x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpAdd
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1021", ""), new string[] { x.DocName, x.FilenameUser, x.PathName })
                   , x.RepositoryId, x.PathId, "", x.Revision);
 
                 //开启检出模式
@@ -426,7 +426,7 @@ using System.IO;
                 }
                 // state() updates only rows whose STATE differs from the target. Checking out a
                 // document that is already checked out updates nothing.
-                if (!state(x, CESENUM_DMDOC_STATE.CHECKOUT))
+                if (!state(x, CESENUM_DMDOC_STATE.kDmDocStateCheckedout))
                 {
                     return false;
                 }
@@ -434,11 +434,11 @@ using System.IO;
                 x.CheckoutById = base.st.loginInfo.userId;
                 x.CheckoutByName = base.st.loginInfo.userName;
                 x.CheckoutTime = DateTime.Now;
-                x.State = (int)CESENUM_DMDOC_STATE.CHECKOUT;
+                x.State = (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout;
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1024", ""), ""
-                  , x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_CHECKOUT
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1025", ""), new string[] { x.DocName, x.FilenameUser, x.Version, x.PathName })
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1024", ""), ""
+                  , x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpCheckOut
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1025", ""), new string[] { x.DocName, x.FilenameUser, x.Version, x.PathName })
                   , x.RepositoryId, x.PathId, "", x.Revision);
 
                 //得到依赖文档
@@ -480,7 +480,7 @@ using System.IO;
                 x.State = (int)state;
                 // Leaving checkout clears the owner, key and machine fields so a later docCheck
                 // sees no stale checkout data.
-                if (state == CESENUM_DMDOC_STATE.CHECKOUT)
+                if (state == CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
                 {
                     x.CheckoutById = base.st.loginInfo.userId;
                     x.CheckoutByName = base.st.loginInfo.userName;
@@ -595,14 +595,14 @@ using System.IO;
                     x.CheckoutById = 0;
                     x.CheckoutByName = "";
                     x.CheckoutTime = DateTime.Now;
-                    x.State = (int)CESENUM_DMDOC_STATE.NORMAL;
+                    x.State = (int)CESENUM_DMDOC_STATE.kDmDocStateReadonly;
                 }
                 //删除文档的物理文件
                 deleteFile(x.RepositoryId, relativeObj);
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1026", ""), desc, x.DocId
-                  , CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_CHECKIN
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1027", ""), new string[] { x.DocName, x.FilenameUser, x.Version
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1026", ""), desc, x.DocId
+                  , CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpCheckIn
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1027", ""), new string[] { x.DocName, x.FilenameUser, x.Version
                   , x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
                 return true;
             }
@@ -632,7 +632,7 @@ using System.IO;
                 // Without saveAs, the local folder mirrors the repository path under localFolder.
                 if (!(saveAs))
                 {
-                    toFoldepPath = DmPathHelper.CreateDirNamePath(toFoldepPath, x.PathName);
+                    toFoldepPath = toFoldepPath.PathCombine(x.PathName);
                 }
                 //本地路径包括文件名
                 string filenameUser = Pubfunc.RealFileName(x.CaxDocType, toFoldepPath, x.FilenameUser);
@@ -664,7 +664,7 @@ using System.IO;
                 }
                 //保存本地文件信息(本地版本，本地CRC,检出KK)
                 if (
-                  !m_oDocLocalObj.AddOrUpdate(x.DocId, x.Revision, m_oConnState.loginInfo.userId, x.LocalPath
+                  !m_oDocLocalObj.SaveLocalDoc(x.DocId, x.Revision, m_oConnState.loginInfo.userId, x.LocalPath
                   , x.CRC, x.CheckOut_kk))
                 {
                     this.SetErr(m_oDocLocalObj.ErrInfo);
@@ -710,7 +710,7 @@ using System.IO;
         {
             if (!m_oDmNfsClient.DownFile(x.RepositoryId, toFolderPath, filenameUser, x.RelativePhyPath))
             {
-                this.SetErr(m_oDmNfsClient.ErrInfo);
+                this.SetErr(m_oDmNfsClient.errDescription);
                 return false;
             }
             saveOptileDmLog_(x.PathName + "\\" + x.FilenameUser + "," + x.Version);
@@ -738,7 +738,7 @@ using System.IO;
                 {
                     if (rs.eof)
                     {
-                        this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1007", ""), new string[] { docId + "" }), CESEnum_ErrType.DMErr);
+                        this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1007", ""), new string[] { docId + "" }), CESEnum_ErrType.UserError);
                         return false;
                     }
                     //文档路径
@@ -753,9 +753,9 @@ using System.IO;
                     string pathName = rs.get_fieldsText("PATH_NAME");
                     //下载文件
                     if (
-                      !m_oDmNfsClient.DownFile(server, iPort, winUser, winPass, repositoryPath, localFolder, filenameUser))
+                      !m_oDmNfsClient.DownFile(server, (short)iPort, winUser, winPass, repositoryPath, localFolder, filenameUser))
                     {
-                        this.SetErr(m_oDmNfsClient.ErrInfo);
+                        this.SetErr(m_oDmNfsClient.errDescription);
                         return false;
                     }
                     //保存收发日志
@@ -773,11 +773,11 @@ using System.IO;
 
         private void saveOptileDmLog_(string spec)
         {
-            string optName = RSHelper.GetRSStr("R1068", "下载文档");
+            string optName = ResourceExternal.LoadResString("R1068", "下载文档");
             string logDesc = optName + " " + spec;
             ESLogRepo lr = new ESLogRepo();
             lr.Connect(st);
-            lr.Add(new ESLogItem(optName, logDesc, CESEnum_AppNo.BOM2, CESEnum_LogType.OptLog)
+            lr.Add(new ESLogItem(optName, logDesc, CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation)
               , null);
         }
 
@@ -898,7 +898,7 @@ using System.IO;
             //上传文件
             if (!m_oDmNfsClient.UploadFile(x.RepositoryId, localPath, x.RelativePhyPath))
             {
-                this.SetErr(m_oDmNfsClient.ErrInfo);
+                this.SetErr(m_oDmNfsClient.errDescription);
                 return false;
             }
             long size_G = 0;
@@ -932,13 +932,13 @@ using System.IO;
                 }
                 if (base.MainTable.RecordNum == 0)
                 {
-                    this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1007", ""), new string[] { docId + "" }), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1007", ""), new string[] { docId + "" }), CESEnum_ErrType.UserError);
                     return null;
                 }
                 ESDmDoc x = dtiDm();
                 if (getDocLocalInfo)
                 {
-                    if (!m_oDocLocalObj.GetInfo(x.DocId, x.Revision, m_oConnState.loginInfo.userId, ref x.LocalPath, ref x.LocalCRC, ref x.LocalCheckOut_kk, ref x.LocalRevision))
+                    if (!m_oDocLocalObj.TryGetLocalInfo(x.DocId, x.Revision, m_oConnState.loginInfo.userId, ref x.LocalPath, ref x.LocalCRC, ref x.LocalCheckOut_kk, ref x.LocalRevision))
                     {
                         this.SetErr(m_oDocLocalObj.ErrInfo);
                         return null;
@@ -1006,7 +1006,7 @@ using System.IO;
                 {
                     return ret;
                 }
-                ret = GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCSIDS, docsFilter, getDocLocalInfo);
+                ret = GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIds, docsFilter, getDocLocalInfo);
                 return ret;
             }
             catch (Exception e)
@@ -1028,7 +1028,7 @@ using System.IO;
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCID, docId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetDependDocs, docId, getDocLocalInfo);
             }
             catch (Exception e)
             {
@@ -1049,7 +1049,7 @@ using System.IO;
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_RCID, rcId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterRcIdBeLinked, rcId, getDocLocalInfo);
             }
             catch (Exception e)
             {
@@ -1070,7 +1070,7 @@ using System.IO;
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCIDONLYLINK, docId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetLinkDocs, docId, getDocLocalInfo);
             }
             catch (Exception e)
             {
@@ -1090,7 +1090,7 @@ using System.IO;
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_INCLUDESUBDIR, folderId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterFolderIdIncludeSubDir, folderId, getDocLocalInfo);
             }
             catch (Exception e)
             {
@@ -1200,7 +1200,7 @@ using System.IO;
                 }
                 //实际SELECT
                 ESDmDocs ret;
-                using (IESRecordset rs = SqlHelper.getPageData((BaseDBOperator)m_oDba, sql2, pageSize, pageIndex, ref rowCount, st.dbMajorVersion, false, false, ppr))
+                using (IESRecordset rs = SqlHelper.getPageData(m_oDba, sql2, pageSize, pageIndex, ref rowCount, st.dbMajorVersion, false, false, ppr))
                 {
                     ret = getRet_(rs);
                 }
@@ -1359,7 +1359,7 @@ using System.IO;
                     sql += " order by " + filterStr;
                 }
 
-                IESRecordset rs0 = SqlHelper.getPageData((BaseDBOperator)m_oDba, sql, pageSize, pageIndex, ref rowCount
+                IESRecordset rs0 = SqlHelper.getPageData(m_oDba, sql, pageSize, pageIndex, ref rowCount
                   , st.dbMajorVersion, false, false, ppr);
                 ESDmDocs ret;
                 using (rs0)
@@ -1455,7 +1455,7 @@ using System.IO;
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_PARTDOCPRGDOCID, docId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetBeDependDocs, docId, getDocLocalInfo);
             }
             catch (Exception e)
             {
@@ -1482,13 +1482,13 @@ using System.IO;
                 string sqlFilter = "";
                 switch (ft)
                 {
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_REPID:
+                    case CESENUM_DMDOCS_FILTER.kFilterRepositoryId:
                         ppr.SetInt(0, "REPOSITORY_ID", obj == null ? 0 : int.Parse(obj.ToString()));
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_FOLDERID:
+                    case CESENUM_DMDOCS_FILTER.kFilterFolderId:
                         ppr.SetInt(0, "FOLDER_ID", obj == null ? 0 : int.Parse(obj.ToString()));
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_INCLUDESUBDIR:
+                    case CESENUM_DMDOCS_FILTER.kFilterFolderIdIncludeSubDir:
                         if (m_oDba.DBMSType == DBMSTypes.MSSql)
                         {
                             // PATH_ID is a dot-separated chain of folder ids, so "%.<id>.%"
@@ -1507,12 +1507,12 @@ using System.IO;
                         }
                         ppr.SetText(0, "PATH_ID", obj == null ? "" : obj.ToString(), false, false);
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_RCID:
+                    case CESENUM_DMDOCS_FILTER.kFilterRcIdBeLinked:
                         sqlFilter = " exists (select * from ES_DMDOC_RC b "
                           + " where RC_ID=? and b.DOC_ID=a.DOC_ID)";
                         ppr.SetText(0, "RC_ID", obj == null ? "" : obj.ToString(), false, false);
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCSIDS:
+                    case CESENUM_DMDOCS_FILTER.kFilterDocIds:
                         if (m_oDba.DBMSType == DBMSTypes.MSSql)
                         {
                             // The id list and each DOC_ID are both wrapped in commas, so whole ids
@@ -1531,7 +1531,7 @@ using System.IO;
 
                         ppr.SetText(0, "DOC_ID", obj == null ? "" : obj.ToString(), false, false);
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCIDONLYLINK:
+                    case CESENUM_DMDOCS_FILTER.kFilterDocIdGetLinkDocs:
                         // DEPENDON = 0 rows are plain links and are searched in both directions.
                         // The id is bound twice, once for each side.
                         sqlFilter = " exists (select * from ES_DMDOC_LINK b "
@@ -1540,7 +1540,7 @@ using System.IO;
                         ppr.SetInt(0, "DOC_ID", obj == null ? 0 : int.Parse(obj.ToString()));
                         ppr.SetInt(1, "LINKTO_DOC_ID", obj == null ? 0 : int.Parse(obj.ToString()));
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCID:
+                    case CESENUM_DMDOCS_FILTER.kFilterDocIdGetDependDocs:
                         // DEPENDON = 1 rows read as "DOC_ID depends on LINKTO_DOC_ID". This
                         // returns the documents the given id depends on.
                         sqlFilter = " exists (select * from ES_DMDOC_LINK b "
@@ -1549,7 +1549,7 @@ using System.IO;
 
                         ppr.SetInt(0, "DOC_ID", obj == null ? 0 : int.Parse(obj.ToString()));
                         break;
-                    case CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_PARTDOCPRGDOCID:
+                    case CESENUM_DMDOCS_FILTER.kFilterDocIdGetBeDependDocs:
                         // This is the reverse direction: documents that depend on the given id.
                         sqlFilter = " exists (select * from ES_DMDOC_LINK b "
                           + " where LINKTO_DOC_ID=? and b.DOC_ID=a.DOC_ID"
@@ -1642,7 +1642,7 @@ using System.IO;
                 base.ClearErr();
                 base.ClearValuesAndFilter();
 
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.ESDMDOCS_FILTER_DOCSIDS, ids, false);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIds, ids, false);
             }
             catch (Exception e)
             {
@@ -1858,7 +1858,7 @@ using System.IO;
                         return false;
                     }
 
-                    this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1008", ""), new string[] { fileUserName }), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1008", ""), new string[] { fileUserName }), CESEnum_ErrType.UserError);
                     return false;
                 }
             }
@@ -1888,25 +1888,25 @@ using System.IO;
                 base.BeginTrans(ref alreadyTrans);
                 if (string.IsNullOrEmpty(newDocName))
                 {
-                    this.SetErr(RSHelper.GetRSStr("R1015", ""), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.LoadResString("R1015", ""), CESEnum_ErrType.UserError);
                     return false;
                 }
                 if (string.IsNullOrEmpty(newFileName))
                 {
-                    this.SetErr(RSHelper.GetRSStr("R1016", ""), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.LoadResString("R1016", ""), CESEnum_ErrType.UserError);
                     return false;
                 }
                 //名字没有发生变化
                 if ((newDocName == x.DocName) && (newFileName == x.FilenameUser))
                 {
-                    this.SetErr(RSHelper.GetRSStr("R1017", ""), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.LoadResString("R1017", ""), CESEnum_ErrType.UserError);
                     return false;
                 }
                 // Rename, type change and delete are refused while the document is checked out by
                 // anyone.
                 if (!docCheck(x, false, false))
                 {
-                    this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1018", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1018", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.UserError);
                     return false;
                 }
                 if (!SaveBackUp(x))
@@ -1948,8 +1948,8 @@ using System.IO;
                 }
 
                 //save log
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1022", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_UPDATE
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1023", ""), new string[] { oldDocName, oldFileNameUser, newDocName, newFileName, x.Version
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1022", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpUpdate
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1023", ""), new string[] { oldDocName, oldFileNameUser, newDocName, newFileName, x.Version
                   , x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
 
                 return true;
@@ -1990,7 +1990,7 @@ using System.IO;
 
                 if (!docCheck(x, false, false))
                 {
-                    this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1072", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1072", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.UserError);
                     return false;
                 }
                 x.CaxDocType = (int)caxDocType;
@@ -2007,8 +2007,8 @@ using System.IO;
                 }
 
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1073", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_UPDATE
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1074", ""), new string[] { x.DocName, x.FilenameUser, caxDocType + "", x.Version
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1073", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpUpdate
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1074", ""), new string[] { x.DocName, x.FilenameUser, caxDocType + "", x.Version
                   , x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
 
                 return true;
@@ -2035,7 +2035,7 @@ using System.IO;
         {
             if (!m_oDmNfsClient.DeleteFile(repositoryId, relativeObj))
             {
-                this.SetErr(m_oDmNfsClient.ErrInfo);
+                this.SetErr(m_oDmNfsClient.errDescription);
                 return false;
             }
             return true;
@@ -2069,7 +2069,7 @@ using System.IO;
                 x.CheckoutById = 0;
                 x.CheckoutByName = "";
                 x.CheckoutTime = DateTime.MinValue;
-                x.State = (int)CESENUM_DMDOC_STATE.NORMAL;
+                x.State = (int)CESENUM_DMDOC_STATE.kDmDocStateReadonly;
                 x.CheckOut_kk = "";
                 x.CheckOutComputerName = "";
                 x.CheckOutComputerIp = "";
@@ -2095,7 +2095,7 @@ using System.IO;
             {
                 //设置本地文档信息
                 if (
-                  !m_oDocLocalObj.AddOrUpdate(x.DocId, x.Revision, m_oConnState.loginInfo.userId
+                  !m_oDocLocalObj.SaveLocalDoc(x.DocId, x.Revision, m_oConnState.loginInfo.userId
                   , x.LocalPath, x.CRC, x.CheckOut_kk))
                 {
                     this.SetErr(m_oDocLocalObj.ErrInfo);
@@ -2195,7 +2195,7 @@ using System.IO;
             //上传方式为copy
             if (!m_oDmNfsClient.CopyFileTo(x.RepositoryId, docOrginPath, oldFilePath))
             {
-                this.SetErr(m_oDmNfsClient.ErrInfo);
+                this.SetErr(m_oDmNfsClient.errDescription);
                 return false;
             }
             return true;
@@ -2216,7 +2216,7 @@ using System.IO;
             //上传方式为copy
             if (!m_oDmNfsClient.CopyFileTo(x.RepositoryId, x.RelativePhyPath, peth))
             {
-                this.SetErr(m_oDmNfsClient.ErrInfo);
+                this.SetErr(m_oDmNfsClient.errDescription);
                 return false;
             }
             return true;
@@ -2328,7 +2328,7 @@ using System.IO;
                 {
                     return false;
                 }
-                if (!state(x, CESENUM_DMDOC_STATE.NORMAL))
+                if (!state(x, CESENUM_DMDOC_STATE.kDmDocStateReadonly))
                 {
                     return false;
                 }
@@ -2339,7 +2339,7 @@ using System.IO;
                 x.CheckoutById = 0;
                 x.CheckoutByName = "";
                 x.CheckoutTime = DateTime.Now;
-                x.State = (int)CESENUM_DMDOC_STATE.NORMAL;
+                x.State = (int)CESENUM_DMDOC_STATE.kDmDocStateReadonly;
                 bool ret1 = base.CommitTrans(ref alreadyTrans);
                 if (!ret1)
                 {
@@ -2347,8 +2347,8 @@ using System.IO;
                 }
 
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1028", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_CANEL_CHECKOUT
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1029", ""), new string[] { x.DocName, x.FilenameUser, x.Version, x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1028", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpCancelCheckOut
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1029", ""), new string[] { x.DocName, x.FilenameUser, x.Version, x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
                 return true;
             }
             catch (Exception e)
@@ -2370,20 +2370,20 @@ using System.IO;
         /// <param name="ljx">文档需处于检出状态</param>
         /// <param name="ljs">文档需由本人在本机检出</param>
         /// <returns></returns>
-        private bool docCheck(ESDmDoc x, bool ljx = false, bool ljs = false, string errInfo = "")
+        internal bool docCheck(ESDmDoc x, bool ljx = false, bool ljs = false, string errInfo = "")
         {
             // With ljx, the document must be checked out (by anyone). With ljs, it must be checked
             // out by this user with a matching checkout key. With neither, it must not be checked
             // out.
             if (ljx)
             {
-                if (x.State != (int)CESENUM_DMDOC_STATE.CHECKOUT)
+                if (x.State != (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
                 {
                     if (string.IsNullOrEmpty(errInfo))
                     {
-                        errInfo = RSHelper.FormatRSStr(RSHelper.GetRSStr("R1009", ""), new string[] { x.DocName });
+                        errInfo = ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1009", ""), new string[] { x.DocName });
                     }
-                    this.SetErr(errInfo, CESEnum_ErrType.DMErr);
+                    this.SetErr(errInfo, CESEnum_ErrType.UserError);
                     return false;
                 }
             }
@@ -2391,22 +2391,22 @@ using System.IO;
             {
                 if (ljs)
                 {
-                    if (x.State != (int)CESENUM_DMDOC_STATE.CHECKOUT)
+                    if (x.State != (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
                     {
                         if (string.IsNullOrEmpty(errInfo))
                         {
-                            errInfo = RSHelper.FormatRSStr(RSHelper.GetRSStr("R1010", ""), new string[] { x.DocName });
+                            errInfo = ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1010", ""), new string[] { x.DocName });
                         }
-                        this.SetErr(errInfo, CESEnum_ErrType.DMErr);
+                        this.SetErr(errInfo, CESEnum_ErrType.UserError);
                         return false;
                     }
                     if (x.CheckoutById != m_oConnState.loginInfo.userId)
                     {
                         if (string.IsNullOrEmpty(errInfo))
                         {
-                            errInfo = RSHelper.FormatRSStr(RSHelper.GetRSStr("R1011", ""), new string[] { x.CheckoutByName });
+                            errInfo = ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1011", ""), new string[] { x.CheckoutByName });
                         }
-                        this.SetErr(errInfo, CESEnum_ErrType.DMErr);
+                        this.SetErr(errInfo, CESEnum_ErrType.UserError);
                         return false;
                     }
                     // LocalCheckOut_kk comes from local info. The caller must have loaded it
@@ -2415,21 +2415,21 @@ using System.IO;
                     {
                         if (string.IsNullOrEmpty(errInfo))
                         {
-                            errInfo = RSHelper.FormatRSStr(RSHelper.GetRSStr("R1065", ""), new string[] { x.DocName });
+                            errInfo = ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1065", ""), new string[] { x.DocName });
                         }
-                        this.SetErr(errInfo, CESEnum_ErrType.DMErr);
+                        this.SetErr(errInfo, CESEnum_ErrType.UserError);
                         return false;
                     }
                 }
                 else
                 {
-                    if (x.State == (int)CESENUM_DMDOC_STATE.CHECKOUT)
+                    if (x.State == (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
                     {
                         if (string.IsNullOrEmpty(errInfo))
                         {
-                            errInfo = RSHelper.FormatRSStr(RSHelper.GetRSStr("R1012", ""), new string[] { x.CheckoutByName });
+                            errInfo = ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1012", ""), new string[] { x.CheckoutByName });
                         }
-                        this.SetErr(errInfo, CESEnum_ErrType.DMErr);
+                        this.SetErr(errInfo, CESEnum_ErrType.UserError);
                         return false;
                     }
                 }
@@ -2446,20 +2446,20 @@ using System.IO;
         {
             this.ClearErr();
             //判断状态是否为检出中
-            if (x.State != (int)CESENUM_DMDOC_STATE.CHECKOUT)
+            if (x.State != (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
             {
-                this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1010", ""), new string[] { x.DocName }), CESEnum_ErrType.DMErr);
+                this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1010", ""), new string[] { x.DocName }), CESEnum_ErrType.UserError);
                 return false;
             }
             //判断检出用户是否为当前用户
             if (x.CheckoutById != m_oConnState.loginInfo.userId)
             {
-                this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1011", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.DMErr);
+                this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1011", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.UserError);
                 return false;
             }
             //得到本地文档信息
             if (
-              !m_oDocLocalObj.GetInfo(x.DocId, x.Revision, m_oConnState.loginInfo.userId
+              !m_oDocLocalObj.TryGetLocalInfo(x.DocId, x.Revision, m_oConnState.loginInfo.userId
               , ref x.LocalPath, ref x.LocalCRC, ref x.LocalCheckOut_kk, ref x.LocalRevision))
             {
                 this.SetErr(m_oDocLocalObj.ErrInfo);
@@ -2469,7 +2469,7 @@ using System.IO;
             //验证本地路径是否存在
             if (string.IsNullOrEmpty(x.LocalPath))
             {
-                this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1013", ""), new string[] { x.DocName }), CESEnum_ErrType.DMErr);
+                this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1013", ""), new string[] { x.DocName }), CESEnum_ErrType.UserError);
                 return false;
             }
             return true;
@@ -2483,7 +2483,7 @@ using System.IO;
         /// <returns></returns>
         public bool GetInfoLocal(string filePath, ref int docId)
         {
-            if (!m_oDocLocalObj.GetDocInfo(filePath, ref docId))
+            if (!m_oDocLocalObj.TryGetDocId(filePath, ref docId))
             {
                 this.SetErr(m_oDocLocalObj.ErrInfo);
                 return false;
@@ -2511,7 +2511,7 @@ using System.IO;
                 for (i = 0; i < xs.Count; i++)
                 {
                     x = xs[i];
-                    if (!m_oDocLocalObj.GetInfo(x.DocId, x.Revision, m_oConnState.loginInfo.userId
+                    if (!m_oDocLocalObj.TryGetLocalInfo(x.DocId, x.Revision, m_oConnState.loginInfo.userId
                       , ref x.LocalPath, ref x.LocalCRC, ref x.LocalCheckOut_kk, ref x.LocalRevision))
                     {
                         this.SetErr(m_oDocLocalObj.ErrInfo);
@@ -2585,8 +2585,8 @@ using System.IO;
                 //重读文档
                 ESDmDoc x = GetOne(docId);
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1064", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_TRANSDOC
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R0", "转移文档 @ 到目录 @"), new string[] { x.DocName, x.FolderName }), x.RepositoryId, x.PathId, "", x.Revision);
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1064", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpTransfer
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R0", "转移文档 @ 到目录 @"), new string[] { x.DocName, x.FolderName }), x.RepositoryId, x.PathId, "", x.Revision);
                 //转移无须修改物理文件
                 return true;
             }
@@ -2620,7 +2620,7 @@ using System.IO;
                 // Calling docCheck with the defaults means the document must not be checked out.
                 if (!docCheck(x))
                 {
-                    this.SetErr(RSHelper.FormatRSStr(RSHelper.GetRSStr("R1019", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.DMErr);
+                    this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1019", ""), new string[] { x.CheckoutByName }), CESEnum_ErrType.UserError);
                     return false;
                 }
 
@@ -2648,8 +2648,8 @@ using System.IO;
                 }
 
                 //保存日志
-                DmLogHelper.SaveNewLog(st, RSHelper.GetRSStr("R1030", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.ESDMLOG_OBJTYPE_DMDOC, CESENUM_DMLOG_OPTYPE.ESDMLOG_OPTYPE_DELETE
-                  , RSHelper.FormatRSStr(RSHelper.GetRSStr("R1031", "转移文档 @ 到目录 @"), new string[] { x.DocName, x.FilenameUser, x.Version, x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
+                DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1030", ""), "", x.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete
+                  , ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1031", "转移文档 @ 到目录 @"), new string[] { x.DocName, x.FilenameUser, x.Version, x.PathName }), x.RepositoryId, x.PathId, "", x.Revision);
                 //到仓库服务器删除物理文件
                 deleteFile(x.RepositoryId, x.RelativePhyPath);
                 return true;

@@ -216,52 +216,52 @@ using CLDBCommon;
                 switch (ColKey.ToUpper())
                 { 
                     case "DOC_NAME":
-                        name = RM.GetString("R57801", "文档名称");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.DOC_NAME;
+                        name = ResourceExternal.LoadResString("R57801", "文档名称");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.DocName;
                         break;
                     case "PATH_NAME":
-                        name = RM.GetString("R57802", "文档库路径");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.PATH_NAME;
+                        name = ResourceExternal.LoadResString("R57802", "文档库路径");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.Path;
                         break;
                     case "FILENAME_USER":
-                        name = RM.GetString("R57803", "文件名");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.FILENAME_USER;
+                        name = ResourceExternal.LoadResString("R57803", "文件名");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.FileName;
                         break;
                     case "CAXDOCTYPE":
-                        name = RM.GetString("R57804", "文档类型");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.CAXDOCTYPE;
+                        name = ResourceExternal.LoadResString("R57804", "文档类型");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.DocType;
                         break;
                     case "STATE":
-                        name = RM.GetString("R57805", "状态");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.STATE;
+                        name = ResourceExternal.LoadResString("R57805", "状态");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.State;
                         break;
                     case "VERSION":
-                        name = RM.GetString("R57806", "当前版本号");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.VERSION;
+                        name = ResourceExternal.LoadResString("R57806", "当前版本号");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.VersionDM;
                         break;
                     case "OPERATE_TIME":
-                        name = RM.GetString("R57814", "修改时间");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.OPERATE_TIME;
+                        name = ResourceExternal.LoadResString("R57814", "修改时间");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.OperateTime;
                         break;
                     case "LOCAL_PATH":
-                        name = RM.GetString("R57808", "本地副本");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.LOCAL_PATH;
+                        name = ResourceExternal.LoadResString("R57808", "本地副本");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.CopyLoc;
                         break;
                     case "CHECKOUT_BY_NAME":
-                        name = RM.GetString("R57810", "签出人");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.CHECKOUT_BY_NAME;
+                        name = ResourceExternal.LoadResString("R57810", "签出人");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.CheckoutByName;
                         break;
                     case "CREATOR_NAME":
-                        name = RM.GetString("R57811", "创建人");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.CREATOR_NAME;
+                        name = ResourceExternal.LoadResString("R57811", "创建人");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.CreatorName;
                         break;
                     case "CREATE_TIME":
-                        name = RM.GetString("R57812", "创建时间");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.CREATE_TIME;
+                        name = ResourceExternal.LoadResString("R57812", "创建时间");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.CreateTime;
                         break;
                     case "OPERATOR_NAME":
-                        name = RM.GetString("R57813", "修改人");
-                        DefaultIndex = CESEnum_DOCCOLS_DM.OPERATOR_NAME;
+                        name = ResourceExternal.LoadResString("R57813", "修改人");
+                        DefaultIndex = CESEnum_DOCCOLS_DM.OperatorName;
                         break;
 
                     default:
@@ -337,11 +337,11 @@ using CLDBCommon;
         {
             base.SetMainTable("ES_DMCOL_SETTING", "", "", "", "ORDER_NO", "");
 
-            base.AddFldInMain("COL_KEY", ESDataTypes.Varchar, "", "", 50, true, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("USER_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("ORDER_NO", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("SHOW_COL", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
-            base.AddFldInMain("Sorting", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.Null, false, "", "", 0, false, true);
+            base.AddFldInMain("COL_KEY", ESDataTypes.Varchar, "", "", 50, true, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("USER_ID", ESDataTypes.Int, "", "", 0, true, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("ORDER_NO", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("SHOW_COL", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true);
+            base.AddFldInMain("Sorting", ESDataTypes.Int, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true);
         }
 
         protected override void GetBO_()
@@ -589,7 +589,7 @@ using CLDBCommon;
         /// </summary>
         internal ESDmLog(string funcName,string desc,int objId, CESENUM_DMLOG_OBJTYPE objType
             , CESENUM_DMLOG_OPTYPE opType,string opSpec, int repositoryId,string path
-            , string content, int docRevision)
+            , string content = "", int docRevision = 0)
         {
             this.LogId = "";
             this.SesId = "";

@@ -140,51 +140,51 @@ using CLDBCommon;
             this.AddFldInMain("C", ESDataTypes.ftInt, "", "", 0, false);
             this.AddFldInMain("U", ESDataTypes.ftInt, "", "", 0, false);
             this.AddFldInMain("D", ESDataTypes.ftInt, "", "", 0, false);
-            this.AddFldInMain("ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, true);
-            this.AddFldInMain("USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, true);
+            this.AddFldInMain("ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, true);
+            this.AddFldInMain("USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, true);
 
             // A folder may hold only one row per grantee type, user, role and scope combination;
             // Save relies on deleting first to keep this.
             this.MainTable.AddAk("FOLDER_ID,USER_OR_ROLE,USER_ID,ROLE_ID,DEPT_SCOPE");
             //仓库管理员表
             this.AddSubTable("ES_DMMANAGE", "ES_V_DMMANAGE", "", "", false,
-                BOSet.Enum_SaveAction.None, BOSet.Enum_RelaType.MtoM, "", "");
-            this.AddFldInSub("ES_DMMANAGE", "REPOSITORY_ID", ESDataTypes.ftInt, "", "", 0, true, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_DMMANAGE", "USER_ID", ESDataTypes.ftInt, "", "", 0, true, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_DMMANAGE", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, true, "", true);
+                BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
+            this.AddFldInSub("ES_DMMANAGE", "REPOSITORY_ID", ESDataTypes.ftInt, "", "", 0, true, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_DMMANAGE", "USER_ID", ESDataTypes.ftInt, "", "", 0, true, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_DMMANAGE", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, true, "", true);
             //仓库下用户权限表
             this.AddSubTable("ES_V_DMMANAGE_FOLDER_RW", "", "", "", false,
-                BOSet.Enum_SaveAction.None, BOSet.Enum_RelaType.MtoM, "", "");
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "AUTH_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "FOLDER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_OR_ROLE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "ROLE_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "DEPT_SCOPE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "DEPT_IDS", ESDataTypes.ftString, "", "", 500, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "R", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "C", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "U", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "D", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
+                BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "AUTH_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "FOLDER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_OR_ROLE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "ROLE_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "DEPT_SCOPE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "DEPT_IDS", ESDataTypes.ftString, "", "", 500, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "R", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "C", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "U", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "D", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
 
             //继承权限表
             this.AddSubTable("ES_V_DMAUTH_ALL", "", "", "", false,
-                BOSet.Enum_SaveAction.None, BOSet.Enum_RelaType.MtoM, "", "");
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "AUTH_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "FOLDER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_OR_ROLE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "ROLE_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "DEPT_SCOPE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "DEPT_IDS", ESDataTypes.ftString, "", "", 500, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "R", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "C", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "U", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "D", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
-            this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.eCLEsNone, false, "", true);
+                BOSet.Enum_SaveAction.none, BOSet.Enum_RelaType.One2Many, "", "");
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "AUTH_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "FOLDER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_OR_ROLE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "ROLE_ID", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "DEPT_SCOPE", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "DEPT_IDS", ESDataTypes.ftString, "", "", 500, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "R", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "C", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "U", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "D", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
         }
 
         protected override void GetBO_()
@@ -278,7 +278,7 @@ using CLDBCommon;
                 // wiped by an empty call.
                 if (string.IsNullOrEmpty(users))
                 {
-                    this.SetErr(o.dp("R1000", ""), CESEnum_ErrType.eOtherError, "");
+                    this.SetErr(ResourceExternal.LoadResString("R1000", ""), CESEnum_ErrType.errOther, "");
                     return false;
                 }
 
@@ -542,7 +542,7 @@ using CLDBCommon;
             }
             catch (Exception e)
             {
-                this.SetErr("Error in ESDmAuthRepo.Save: " + e.Message, CESEnum_ErrType.eOtherError);
+                this.SetErr("Error in ESDmAuthRepo.Save: " + e.Message, CESEnum_ErrType.errOther);
                 this.RollbackTrans(ref bBegin);
                 return false;
             }
@@ -569,7 +569,7 @@ using CLDBCommon;
 
             // One call reserves a block of cNewId ids, which are handed out in order, e.g. seqNo
             // 500 with three new items gives 500, 501, 502.
-            int seqNo = DBHelper.GetSysId(this.dba, CESEnum_SysId.eCLErP_ESD_DM_AUTHInfo, cNewId);
+            int seqNo = DBHelper.GetSysId(this.dba, CESEnum_SysId.SysIdAuthId, cNewId);
             int i = 0;
             foreach (ESDmAuth auth in auths)
             {
