@@ -21,7 +21,10 @@ Public Class MbTablesTests
         t.title = "Orders"
         t.r = 1
         t.w = 1
-        t.fields.NewField(table.Fields.Item(0).Id).title = "Item"
+        ' A field the phone may write: GetAll(rtId, "w") reads back the writable tables and fields alone.
+        Dim f As EsMbField = t.fields.NewField(table.Fields.Item(0).Id)
+        f.title = "Item"
+        f.w = 1
         Assert.True(mb.CopyFromEsXlTables(rtTables), mb.ErrDescription)
         Assert.Equal(2, t.style)
         Assert.True(mb.Save(tmp.RtId), mb.ErrDescription)
