@@ -510,7 +510,7 @@ public class ESDmRepository : BOSet
 		{
 			desc += ResourceExternal.LoadResString("R1048", "");
 		}
-		desc = ResourceExternal.ErrMsg(ResourceExternal.LoadResString(desc, ""), x.Name_0, x.Name);
+		desc = ResourceExternal.ErrMsg(desc, x.Name_0, x.Name);
 		DmLogHelper.SaveNewLog(st, ResourceExternal.LoadResString("R1049", ""), "", x.RepositoryId,
 			 CESENUM_DMLOG_OBJTYPE.kObjIsRepository, CESENUM_DMLOG_OPTYPE.kDmLogOpUpdate,
 			desc, x.RepositoryId, "." + x.FolderId + ".");

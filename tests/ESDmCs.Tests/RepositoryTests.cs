@@ -1,0 +1,83 @@
+using System;
+using System.IO;
+using CLDBCommon;
+using ES_Tests;
+using Xunit;
+
+namespace ESDmCs.Tests
+{
+    /// <summary>A repository on the file server (ClESNfs stand-in, files under ESNFS_ROOT), its folder tree and folder rights.</summary>
+    [Collection("ES database")]
+    public class RepositoryTests
+    {
+        private readonly EsDatabase db;
+        private static int s_user = 970000 + new Random().Next(9999) * 10;
+
+        public RepositoryTests(EsDatabase db)
+        {
+            this.db = db;
+            Environment.SetEnvironmentVariable("ESNFS_ROOT", Path.Combine(Path.GetTempPath(), "ESDmCs.Tests.nfs"));
+        }
+
+        internal ESUser User()
+        {
+            int n = ++s_user;
+            return new ESUser { Id = n, Login = db.Unique("u"), Name = "User " + n };
+        }
+
+        /// <summary>A repository saved as the repository dialog saves one, under D:\dm on the file server.</summary>
+        internal ESDm NewRepository(CESTypeConnState st)
+        {
+            Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath(@"D:\dm"));
+            ESDmRepository repo = new ESDmRepository(st);
+            ESDm x = new ESDm { Name = db.Unique("Repo"), Server = "127.0.0.1", Port = 7777, WinUser = "nfs", WinUserPwd = "",
+                Phypath = @"D:\dm\" + db.Unique("repo") };
+            Assert.True(repo.Save(x), repo.ErrDescription);
+            return x;
+        }
+
+        internal ESDmFolder NewFolder(CESTypeConnState st, string name, int parentId)
+        {
+            ESDmFolderRepo folders = new ESDmFolderRepo(st);
+            ESDmFolder f = new ESDmFolder { FolderName = name, ParentFolderId = parentId };
+            Assert.True(folders.Save(f), folders.ErrDescription);
+            return folders.GetOne(f.FolderId);
+        }
+
+        [Fact]
+        public void RepositoryWithAFolderTreeAndFolderRights()
+        {
+            ESUser manager = User(), reader = User();
+            CESTypeConnState st = db.As(manager);
+            ESDm repo = NewRepository(st);
+            Assert.True(Directory.Exists(ClESNfs.NFS_Cmd.LocalPath(repo.Phypath + @"\trunk")));
+
+            ESDmFolder docs = NewFolder(st, "Docs", repo.FolderId);
+            ESDmFolder drawings = NewFolder(st, "Drawings", docs.FolderId);
+            Assert.Equal("." + repo.FolderId + "." + docs.FolderId + "." + drawings.FolderId + ".", drawings.PathId);
+            Assert.Equal(repo.Name + @"\Docs\Drawings", drawings.PathName);
+            Assert.Equal(repo.RepositoryId, drawings.RepositoryId);
+            ESDmFolderRepo folders = new ESDmFolderRepo(st);
+            Assert.False(folders.CheckNameIsUnique(new ESDmFolder { FolderName = "Drawings", ParentFolderId = docs.FolderId }));
+
+            // The repository's creator manages it; a reader has no rights until Docs grants him read.
+            ESDmFolderUseAuth useAuth = null;
+            Assert.True(folders.GetUseAuth(ref useAuth, manager.Id, drawings.FolderId), folders.ErrDescription);
+            Assert.True(useAuth.r && useAuth.c && useAuth.m);
+            ESDmFolderRepo asReader = new ESDmFolderRepo(db.As(reader));
+            Assert.True(asReader.GetUseAuth(ref useAuth, reader.Id, docs.FolderId), asReader.ErrDescription);
+            Assert.False(useAuth.r);
+
+            ESDmAuths auths = new ESDmAuths();
+            auths.Add(new ESDmAuth { FolderId = docs.FolderId, UserOrRole = 1, UserId = reader.Id, R = true });
+            Assert.True(folders.SaveAuth(docs.FolderId, auths), folders.ErrDescription);
+            Assert.True(asReader.GetUseAuth(ref useAuth, reader.Id, docs.FolderId), asReader.ErrDescription);
+            Assert.True(useAuth.r);
+            Assert.False(useAuth.c);
+            Assert.Contains(folders.GetAuthOnDesign(docs.FolderId), a => a.UserId == reader.Id && a.R && !a.C);
+            ESDmFolders visible = asReader.GetAllWithAuth(reader.Id);
+            Assert.True(visible != null, asReader.ErrDescription);
+            Assert.Contains(visible, f => f.FolderId == docs.FolderId && f.UseAuth.r);
+        }
+    }
+}
