@@ -19,7 +19,7 @@ using CLDBCommon;
             base.Connect(st, "", "");
 
             this.m_foldRepo.JoinTrans(this);
-            this.m_docRepo.JoinTrans(this);
+            this.m_docRepo.JoinTransInner(this);
             this.m_logRepo.Connect(st);
         }
 
@@ -33,7 +33,7 @@ using CLDBCommon;
             base.JoinTrans(dba);
 
             this.m_foldRepo.JoinTrans(this);
-            this.m_docRepo.JoinTrans(this);
+            this.m_docRepo.JoinTransInner(this);
             this.m_logRepo.Connect(base.st);
         }
 

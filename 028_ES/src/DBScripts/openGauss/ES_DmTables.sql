@@ -85,6 +85,33 @@ create table if not exists ES_DMDOC (
     primary key (DOC_ID)
 )
 ;
+-- Links between documents (DEPENDON 1: DOC_ID depends on LINKTO_DOC_ID), a document's records (RC_ID) and each
+-- user's document-list columns.
+create table if not exists ES_DMDOC_LINK (
+    DOC_ID int,
+    LINKTO_DOC_ID int,
+    DEPENDON int,
+    primary key (DOC_ID, LINKTO_DOC_ID)
+)
+;
+create table if not exists ES_DMDOC_RC (
+    RC_ID varchar(20),
+    DOC_ID int,
+    CAXFORM int,
+    REVISION int,
+    RT_ID varchar(20),
+    primary key (RC_ID, DOC_ID)
+)
+;
+create table if not exists ES_DMCOL_SETTING (
+    COL_KEY varchar(50),
+    USER_ID int,
+    ORDER_NO int,
+    SHOW_COL int,
+    Sorting int,
+    primary key (COL_KEY, USER_ID)
+)
+;
 create table if not exists ES_DMDOC_HISTORY (
     FILE_ID int,
     DOC_ID int,
@@ -108,6 +135,8 @@ create table if not exists ES_DMDOC_HISTORY (
     REPOSITORY_PHYPATH varchar(500),
     SERVER varchar(100),
     PORT int,
+    WinUser varchar(100),
+    WinUserPwd varchar(200),
     primary key (FILE_ID)
 )
 ;

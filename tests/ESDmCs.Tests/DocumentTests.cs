@@ -1,0 +1,84 @@
+using System.IO;
+using CLDBCommon;
+using ES_Tests;
+using Xunit;
+
+namespace ESDmCs.Tests
+{
+    /// <summary>A document's life in a repository folder through ESDmDocRepo: add, check out, check in, cancel a check-out,
+    /// rename, move and delete, with the file on the file server and the user's local copies in localDm.db (ESDmDocLocal).</summary>
+    [Collection("ES database")]
+    public class DocumentTests
+    {
+        private readonly EsDatabase db;
+        private readonly RepositoryTests repos;
+
+        public DocumentTests(EsDatabase db)
+        {
+            this.db = db;
+            repos = new RepositoryTests(db);
+        }
+
+        internal static string Work(EsDatabase db, string name)
+        {
+            string work = Path.Combine(Path.GetTempPath(), db.Unique(name));
+            Directory.CreateDirectory(work);
+            return work;
+        }
+
+        internal static ESDmDoc NewDoc(ESDmDocRepo docs, ESDm repo, int folderId, string work, string name, string text)
+        {
+            File.WriteAllText(Path.Combine(work, name), text);
+            ESDmDoc doc = new ESDmDoc { RepositoryId = repo.RepositoryId, FolderId = folderId, DocName = name, FilenameUser = name };
+            Assert.True(docs.Add(doc, Path.Combine(work, name).Replace("/", "\\")), docs.ErrDescription);
+            return docs.GetOne(doc.DocId, true);
+        }
+
+        [Fact]
+        public void DocumentIsAddedCheckedOutCheckedInRenamedMovedAndDeleted()
+        {
+            CESTypeConnState st = db.As(repos.User());
+            ESDm repo = repos.NewRepository(st);
+            ESDmFolder specs = repos.NewFolder(st, "Specs", repo.FolderId);
+            ESDmDocRepo docs = new ESDmDocRepo(st);
+            string work = Work(db, "ESDmCs.Tests.doc");
+            ESDmDoc doc = NewDoc(docs, repo, specs.FolderId, work, "spec.txt", "first");
+            Assert.Equal(1, doc.Revision);
+            Assert.Equal(repo.Name + @"\Specs", doc.PathName);
+
+            // Checked out below a folder of its own (the repository's path under it), changed there and checked in.
+            string outDir = Path.Combine(work, "out");
+            Assert.True(docs.CheckOut(doc, outDir.Replace("/", "\\")), docs.ErrDescription);
+            string outFile = doc.LocalPath.Replace("\\", "/");
+            Assert.Equal("first", File.ReadAllText(outFile));
+            Assert.Equal((int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout, docs.GetOne(doc.DocId).State);
+            Assert.False(docs.CheckOut(docs.GetOne(doc.DocId), outDir), "a checked-out document is checked out once");
+            File.WriteAllText(outFile, "second");
+            doc = docs.GetOne(doc.DocId, true);
+            Assert.True(docs.CanCheckIn(doc), docs.ErrDescription);
+            Assert.True(docs.CheckIn(doc, doc.LocalPath, false), docs.ErrDescription);
+            ESDmDoc read = docs.GetOne(doc.DocId);
+            Assert.Equal(2, read.Revision);
+            Assert.Equal((int)CESENUM_DMDOC_STATE.kDmDocStateReadonly, read.State);
+
+            // A check-out given up leaves the document as it was.
+            Assert.True(docs.CheckOut(read, outDir), docs.ErrDescription);
+            Assert.True(docs.CancelCheckOut(docs.GetOne(doc.DocId)), docs.ErrDescription);
+            read = docs.GetOne(doc.DocId);
+            Assert.Equal(2, read.Revision);
+            Assert.Equal((int)CESENUM_DMDOC_STATE.kDmDocStateReadonly, read.State);
+            string copies = Path.Combine(work, "copies");
+            Assert.True(docs.DownLoad(read, copies, true, true), docs.ErrDescription);
+            Assert.Equal("second", File.ReadAllText(Path.Combine(copies, "spec.txt")));
+
+            Assert.True(docs.Rename(read, "Spec", "spec2.txt"), docs.ErrDescription);
+            ESDmFolder archive = repos.NewFolder(st, "Archive", repo.FolderId);
+            Assert.True(docs.ChangeFolder(doc.DocId, archive.FolderId), docs.ErrDescription);
+            read = docs.GetOne(doc.DocId);
+            Assert.Equal("spec2.txt", read.FilenameUser);
+            Assert.Equal(archive.FolderId, read.FolderId);
+            Assert.True(docs.Delete(read), docs.ErrDescription);
+            Assert.Null(docs.GetOne(doc.DocId));
+        }
+    }
+}
