@@ -11,7 +11,7 @@ namespace CLDBCommon
     /// ToPostgreSql, which rewrites outside literals and comments: [name] to "name" in lower case
     /// (as PostgreSQL folds plain names), N'x' to 'x', SELECT TOP n to LIMIT n, isnull( to
     /// coalesce(, getdate() to localtimestamp, len( to length(, newid() to gen_random_uuid(),
-    /// @@identity and scope_identity() to lastval(), the types nvarchar, nchar, ntext, datetime
+    /// @@identity and scope_identity() to lastval(), rownum (the paging of SqlHelper.GetOnePage) to row_number() over (), the types nvarchar, nchar, ntext, datetime
     /// and tinyint to PostgreSQL's, a stored-procedure call (Name args, exec Name args, {call Name (args)})
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
@@ -43,6 +43,7 @@ namespace CLDBCommon
             { "newid()", "gen_random_uuid()" }, { "nvarchar", "varchar" }, { "nchar", "char" },
             { "ntext", "text" }, { "datetime", "timestamp" }, { "tinyint", "smallint" },
             { "@@identity", "lastval()" }, { "scope_identity()", "lastval()" },
+            { "rownum", "row_number() over ()" },
         };
 
         /// <summary>Replaces the i-th ? outside literals with mark(i); n is their count.</summary>

@@ -80,5 +80,27 @@ namespace ESDmCs.Tests
             Assert.True(docs.Delete(read), docs.ErrDescription);
             Assert.Null(docs.GetOne(doc.DocId));
         }
+
+        [Fact]
+        public void DocumentsAreFoundByNameAPageAtATimeInFoldersTheUserMayRead()
+        {
+            ESUser owner = repos.User();
+            CESTypeConnState st = db.As(owner);
+            ESDm repo = repos.NewRepository(st);
+            ESDmDocRepo docs = new ESDmDocRepo(st);
+            string work = Work(db, "ESDmCs.Tests.find");
+            foreach (string name in new[] { "plan1.txt", "plan2.txt", "notes.txt" })
+                NewDoc(docs, repo, repo.FolderId, work, name, name);
+
+            DmFindCond cond = new DmFindCond { UserId = owner.Id, DMId = repo.RepositoryId, DocName = "plan" };
+            int rowCount = 0;
+            ESDmDocs page = docs.FindAll(cond, ref rowCount, 1, 2, "DOC_NAME", 1, false);
+            Assert.True(page != null, docs.ErrDescription);
+            Assert.Equal(2, rowCount);
+            Assert.Equal("plan2.txt", Assert.Single(page).DocName);
+
+            cond.UserId = repos.User().Id;
+            Assert.Empty(docs.FindAll(cond, ref rowCount, 0, 1, "", 0, false));
+        }
     }
 }
