@@ -27,7 +27,7 @@ public class ESOnlineDocReq
     /// </summary>
     public ESOnlineDocReq(string sm4)
     {
-        var tmp = Newtonsoft.Json.JsonConvert.DeserializeObject<ESOnlineDocReq>(DBHelper.DecryptSM4(sm4));
+        var tmp = Newtonsoft.Json.JsonConvert.DeserializeObject<ESOnlineDocReq>(DBHelper.DecryptSM4(sm4, "<SM4_KEY>"));
         this.Db = tmp.Db;
         this.DocId = tmp.DocId;
         this.Op = tmp.Op;

@@ -112,6 +112,19 @@ create table if not exists ES_DMCOL_SETTING (
     primary key (COL_KEY, USER_ID)
 )
 ;
+-- The online-document platform (ESDmOnlineRepo): the enabled one opens documents through the ESWeb site.
+create table if not exists ES_DMOnline (
+    PlatformId int,
+    Url varchar(256),
+    AppKey varchar(256),
+    AppSecret varchar(256),
+    Account varchar(256),
+    AccessToken varchar(256),
+    TokenExpDate timestamp,
+    Enable int,
+    primary key (PlatformId)
+)
+;
 create table if not exists ES_DMDOC_HISTORY (
     FILE_ID int,
     DOC_ID int,
