@@ -51,6 +51,9 @@ namespace ESDmCs.Tests
             Assert.True(docs.CheckOut(doc, outDir.Replace("/", "\\")), docs.ErrDescription);
             string outFile = doc.LocalPath.Replace("\\", "/");
             Assert.Equal("first", File.ReadAllText(outFile));
+            int localId = 0;
+            Assert.True(docs.GetInfoLocal(doc.LocalPath, ref localId), docs.ErrDescription);
+            Assert.Equal(doc.DocId, localId);
             Assert.Equal((int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout, docs.GetOne(doc.DocId).State);
             Assert.False(docs.CheckOut(docs.GetOne(doc.DocId), outDir), "a checked-out document is checked out once");
             File.WriteAllText(outFile, "second");
