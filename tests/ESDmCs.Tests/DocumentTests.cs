@@ -88,12 +88,18 @@ namespace ESDmCs.Tests
         public void DocumentsAreFoundByNameAPageAtATimeInFoldersTheUserMayRead()
         {
             ESUser owner = repos.User();
+            EsDatabase.Exec(db.Dba("ESSystem"), string.Format("insert into ES_SesLog (SesId, UserId, UserLogin, Computer, Ip) values ({0}, {0}, '{1}', 'pc1', '10.0.0.1')", owner.Id, owner.Login));
             CESTypeConnState st = db.As(owner);
+            st.loginInfo.sesId = owner.Id.ToString();
             ESDm repo = repos.NewRepository(st);
             ESDmDocRepo docs = new ESDmDocRepo(st);
             string work = Work(db, "ESDmCs.Tests.find");
-            foreach (string name in new[] { "plan1.txt", "plan2.txt", "notes.txt" })
+            ESDmDoc plan1 = NewDoc(docs, repo, repo.FolderId, work, "plan1.txt", "plan1");
+            foreach (string name in new[] { "plan2.txt", "notes.txt" })
                 NewDoc(docs, repo, repo.FolderId, work, name, name);
+            Assert.True(docs.CheckOut(plan1, Path.Combine(work, "out").Replace("/", "\\")), docs.ErrDescription);
+            plan1 = docs.GetOne(plan1.DocId, true);
+            Assert.True(docs.CheckIn(plan1, plan1.LocalPath, false, "fixes the margins"), docs.ErrDescription);
 
             DmFindCond cond = new DmFindCond { UserId = owner.Id, DMId = repo.RepositoryId, DocName = "plan" };
             int rowCount = 0;
@@ -101,6 +107,10 @@ namespace ESDmCs.Tests
             Assert.True(page != null, docs.ErrDescription);
             Assert.Equal(2, rowCount);
             Assert.Equal("plan2.txt", Assert.Single(page).DocName);
+
+            // Found by what was said at its check-in.
+            Assert.Equal(plan1.DocId, Assert.Single(docs.FindAll(new DmFindCond { UserId = owner.Id, CheckInMes = "margins" }, ref rowCount,
+                0, 1, "", 0, false)).DocId);
 
             cond.UserId = repos.User().Id;
             Assert.Empty(docs.FindAll(cond, ref rowCount, 0, 1, "", 0, false));

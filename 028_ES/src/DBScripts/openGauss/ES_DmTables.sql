@@ -269,6 +269,12 @@ join (
 ) x on x.FOLDER_ID = f.FOLDER_ID
 group by f.FOLDER_ID, f.PATH_ID, f.REPOSITORY_ID, x.USER_ID
 ;
+-- Each audit-log detail with its log (who, when, the description given, e.g. a check-in's).
+create or replace view ES_V_DMLOG as
+select b.*, a.SES_ID, a.LOG_DESC, a.USER_ID, a.USER_NAME, a.USER_LOGIN, a.OP_TIME, a.COMPUTER, a.IP, a.APP_NO, a.FUNC_NAME
+from ES_DMLOG a
+join ES_DMLOG_DETAIL b on b.LOG_ID = a.LOG_ID
+;
 create or replace view ES_V_DMDOC as
 select d.*, f.PATH_ID, f.PATH_NAME, f.FOLDER_NAME, f.REPOSITORY_NAME, r.PHYPATH as REPOSITORY_PHYPATH, r.SERVER, r.PORT,
     r.WinUser, r.WinUserPWd
