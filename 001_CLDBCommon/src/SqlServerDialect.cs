@@ -11,7 +11,8 @@ namespace CLDBCommon
     /// ToPostgreSql, which rewrites outside literals and comments: [name] to "name" in lower case
     /// (as PostgreSQL folds plain names), N'x' to 'x', SELECT TOP n to LIMIT n, isnull( to
     /// coalesce(, getdate() to localtimestamp, len( to length(, newid() to gen_random_uuid(),
-    /// @@identity and scope_identity() to lastval(), rownum (the paging of SqlHelper.GetOnePage) to row_number() over (), the types nvarchar, nchar, ntext, datetime
+    /// @@identity and scope_identity() to lastval(), rownum (the paging of SqlHelper.GetOnePage) to row_number() over (), a placeholder standing as an
+    /// argument of CONCAT to text, the types nvarchar, nchar, ntext, datetime
     /// and tinyint to PostgreSQL's, a stored-procedure call (Name args, exec Name args, {call Name (args)})
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
@@ -196,7 +197,14 @@ namespace CLDBCommon
                 prev = wl;
             }
             while (limits.Count > 0) sb.Append(" LIMIT ").Append(limits.Pop());
-            return sb.ToString();
+            return s_concat.Replace(sb.ToString(), m => s_concatArg.Replace(m.Value, "$1::text"));
         }
+
+        // A value handed to CONCAT is taken as text, as SQL Server's CONCAT converts its arguments (PostgreSQL can't type
+        // an untyped parameter that stands alone as an argument of it).
+        private static readonly System.Text.RegularExpressions.Regex s_concat = new System.Text.RegularExpressions.Regex(
+            @"\bconcat\s*\((?:[^()]|\((?:[^()]|\([^()]*\))*\))*\)", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+        private static readonly System.Text.RegularExpressions.Regex s_concatArg = new System.Text.RegularExpressions.Regex(
+            @"(?<=[(,]\s*)(@p\d+)(?=\s*[,)])");
     }
 }

@@ -79,5 +79,27 @@ namespace ESDmCs.Tests
             Assert.True(visible != null, asReader.ErrDescription);
             Assert.Contains(visible, f => f.FolderId == docs.FolderId && f.UseAuth.r);
         }
+
+        [Fact]
+        public void FolderIsDeletedWithItsDocumentsOnlyWhenNoneIsCheckedOut()
+        {
+            CESTypeConnState st = db.As(User());
+            ESDm repo = NewRepository(st);
+            ESDmFolder old = NewFolder(st, "Old", repo.FolderId);
+            ESDmDocRepo docs = new ESDmDocRepo(st);
+            string work = DocumentTests.Work(db, "ESDmCs.Tests.del");
+            ESDmDoc doc = DocumentTests.NewDoc(docs, repo, NewFolder(st, "Inner", old.FolderId).FolderId, work, "d.txt", "d");
+            string file = ClESNfs.NFS_Cmd.LocalPath(repo.Phypath + doc.RelativePhyPath);
+            Assert.True(File.Exists(file));
+            Assert.True(docs.CheckOut(doc, Path.Combine(work, "out").Replace("/", "\\")), docs.ErrDescription);
+
+            ESDmFolderRepo folders = new ESDmFolderRepo(st);
+            Assert.False(folders.Delete(old.FolderId), "a folder holding a checked-out document stays");
+            Assert.True(docs.CancelCheckOut(docs.GetOne(doc.DocId)), docs.ErrDescription);
+            Assert.True(folders.Delete(old.FolderId), folders.ErrDescription);
+            Assert.Null(folders.GetOne(old.FolderId));
+            Assert.Null(docs.GetOne(doc.DocId));
+            Assert.False(File.Exists(file));
+        }
     }
 }
