@@ -47,7 +47,7 @@ namespace ESDmCs.Tests
         [Fact]
         public void RepositoryWithAFolderTreeAndFolderRights()
         {
-            ESUser manager = User(), reader = User();
+            ESUser manager = db.NewUser("pw"), reader = db.NewUser("pw");
             CESTypeConnState st = db.As(manager);
             ESDm repo = NewRepository(st);
             Assert.True(Directory.Exists(ClESNfs.NFS_Cmd.LocalPath(repo.Phypath + @"\trunk")));
@@ -78,6 +78,16 @@ namespace ESDmCs.Tests
             ESDmFolders visible = asReader.GetAllWithAuth(reader.Id);
             Assert.True(visible != null, asReader.ErrDescription);
             Assert.Contains(visible, f => f.FolderId == docs.FolderId && f.UseAuth.r);
+
+            // A second manager manages every folder of the repository.
+            ESDmRepository repos = new ESDmRepository(st);
+            Assert.True(repos.SaveManager(repo.RepositoryId, manager.Id + "," + reader.Id), repos.ErrDescription);
+            string ids = "", names = "";
+            Assert.True(repos.GetManager(repo.RepositoryId, ref ids, ref names), repos.ErrDescription);
+            Assert.Contains(reader.Id.ToString(), ids.Split(','));
+            Assert.Contains(repos.GetAllCanManage(reader.Id), r => r.RepositoryId == repo.RepositoryId);
+            Assert.True(asReader.GetUseAuth(ref useAuth, reader.Id, drawings.FolderId), asReader.ErrDescription);
+            Assert.True(useAuth.m && useAuth.d);
         }
 
         [Fact]
