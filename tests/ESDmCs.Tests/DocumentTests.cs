@@ -115,5 +115,24 @@ namespace ESDmCs.Tests
             cond.UserId = repos.User().Id;
             Assert.Empty(docs.FindAll(cond, ref rowCount, 0, 1, "", 0, false));
         }
+
+        [Fact]
+        public void DocumentCheckedOutWithTheDocumentsItDependsOn()
+        {
+            CESTypeConnState st = db.As(repos.User());
+            ESDm repo = repos.NewRepository(st);
+            ESDmDocRepo docs = new ESDmDocRepo(st);
+            string work = Work(db, "ESDmCs.Tests.dep");
+            ESDmDoc part = NewDoc(docs, repo, repo.FolderId, work, "part.txt", "part");
+            File.WriteAllText(Path.Combine(work, "asm.txt"), "asm");
+            ESDmDoc asm = new ESDmDoc { RepositoryId = repo.RepositoryId, FolderId = repo.FolderId, DocName = "asm", FilenameUser = "asm.txt" };
+            Assert.True(docs.Add(asm, Path.Combine(work, "asm.txt").Replace("/", "\\"), false, "", part.DocId.ToString()), docs.ErrDescription);
+
+            Assert.Equal(asm.DocId, Assert.Single(docs.GetAllDepend(part.DocId)).DocId);
+            Assert.Equal(2, docs.GetDocsByIds(part.DocId + "," + asm.DocId).Count);
+            string outDir = Path.Combine(work, "out");
+            Assert.True(docs.CheckOut(docs.GetOne(asm.DocId), outDir.Replace("/", "\\")), docs.ErrDescription);
+            Assert.Equal("part", File.ReadAllText(Path.Combine(outDir, repo.Name, "part.txt")));
+        }
     }
 }
