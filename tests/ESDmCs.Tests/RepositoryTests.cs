@@ -88,6 +88,12 @@ namespace ESDmCs.Tests
             Assert.Contains(repos.GetAllCanManage(reader.Id), r => r.RepositoryId == repo.RepositoryId);
             Assert.True(asReader.GetUseAuth(ref useAuth, reader.Id, drawings.FolderId), asReader.ErrDescription);
             Assert.True(useAuth.m && useAuth.d);
+
+            // Renamed, the repository's root folder takes the new name, and the paths below it.
+            ESDm saved = repos.GetOne(repo.RepositoryId);
+            saved.Name = db.Unique("Renamed");
+            Assert.True(repos.Save(saved), repos.ErrDescription);
+            Assert.Equal(saved.Name + @"\Docs\Drawings", folders.GetOne(drawings.FolderId).PathName);
         }
 
         [Fact]
