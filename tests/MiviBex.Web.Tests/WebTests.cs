@@ -191,6 +191,55 @@ namespace MiviBex.Web.Tests
         }
 
         [Fact]
+        public void BITablesAreListedUnderTheirFolder()
+        {
+            using (var c = LoggedIn())
+            {
+                int id = (int)JObject.Parse(Post(c, "api/PrePare/CreateBITable", "ClassId", "7301"))["data"]["tableId"];
+                try
+                {
+                    var menu = JObject.Parse(c.GetStringAsync("api/PrePare/GetNavMenu?classId=7301").Result)["data"];
+                    Assert.Equal(new[] { id }, menu["tableList"].Select(t => (int)t["TableId"]).ToArray());
+                }
+                finally
+                {
+                    site.Sql("delete from " + BISite.AppDb + ".ES_BITable where TableId = " + id);
+                }
+            }
+        }
+
+        /// <summary>A pivot table's rows come from the page that shows it: "cell$$$$$rowspan$$$$$colspan", cells by #####, rows by |||||.</summary>
+        const string PivotRows = "Region$$$$$1$$$$$1#####Sales$$$$$1$$$$$1|||||North$$$$$1$$$$$1#####42$$$$$1$$$$$1";
+
+        [Fact]
+        public void PivotTableIsExportedToExcel()
+        {
+            site.Sql("insert into " + BISite.AppDb + ".ES_BIComponent (CId, TableId, ObjId, Title, Type, ChartType) values (7401, 0, 0, 'Sales', 3, 2) on conflict do nothing");
+            using (var c = LoggedIn())
+            {
+                var res = c.PostAsync("api/Home/ExportComponent?cid=7401", Form("htmlTable7401", PivotRows)).Result;
+                Assert.Equal(HttpStatusCode.OK, res.StatusCode);
+                var book = new NPOI.HSSF.UserModel.HSSFWorkbook(res.Content.ReadAsStreamAsync().Result);
+                Assert.Equal("North", book.GetSheetAt(0).GetRow(2).GetCell(0).StringCellValue);
+            }
+        }
+
+        [Fact]
+        public void BoardsReportsAreExportedToExcel()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_BIDashBoard (ObjId, BoardName, ClassId, Status) values (7402, 'Sales board', 0, 1) on conflict do nothing;" +
+                "insert into ES_BIComponent (CId, TableId, ObjId, Title, Type, ChartType) values (7403, 0, 7402, 'Sales', 3, 2), (7404, 0, 7402, 'Logo', 1, 0) on conflict do nothing");
+            using (var c = LoggedIn())
+            {
+                var res = c.PostAsync("api/Home/ExportBoard?objId=7402&type=xls", Form("htmlTable7403", PivotRows)).Result;
+                Assert.Equal(HttpStatusCode.OK, res.StatusCode);
+                var book = new NPOI.HSSF.UserModel.HSSFWorkbook(res.Content.ReadAsStreamAsync().Result);
+                Assert.Equal(1, book.NumberOfSheets);
+                Assert.Equal("42", book.GetSheetAt(0).GetRow(2).GetCell(1).StringCellValue);
+            }
+        }
+
+        [Fact]
         public void BoardsAreListedUnderTheirFoldersAndOpened()
         {
             site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_TmpClass (ClassId, SuperId, ClassName) values (7201, 0, 'Board room');" +
