@@ -574,7 +574,7 @@ namespace CLDBCommon
         esdString = String,
         ESDT_String = String,
         ESDT_Varchar = String,
-        esdtDateText = String,
+        esdtDateText = DateTime,
         ESDTString = String,
         ESdtString = String,
         esdTString = String,

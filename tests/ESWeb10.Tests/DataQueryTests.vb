@@ -3,10 +3,12 @@ Imports System.Net.Http
 Imports System.Text
 Imports Xunit
 
-''' <summary>The site as its users run it: 011_ESWeb10/start-esweb10.sh (fastcgi-mono-server4 behind nginx) on port 8093.</summary>
+''' <summary>The site as its users run it: 011_ESWeb10/start-esweb10.sh (fastcgi-mono-server4 behind nginx) on port 8093,
+''' from a copy of 011_ESWeb10/src, whose WebServiceConfig.xml a test may set.</summary>
 Public Class Site
     Implements IDisposable
     Public Const Url As String = "http://127.0.0.1:8093/"
+    Public ReadOnly Root As String
     Private ReadOnly m_script As String, m_run As String
 
     Public Sub New()
@@ -16,6 +18,11 @@ Public Class Site
         End While
         m_script = Path.Combine(root, "011_ESWeb10", "start-esweb10.sh")
         m_run = Path.Combine(Path.GetTempPath(), "esweb10-test-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Me.Root = Path.Combine(m_run, "site")
+        Directory.CreateDirectory(m_run)
+        Using p = Process.Start("cp", "-a """ & Path.Combine(root, "011_ESWeb10", "src") & """ """ & Me.Root & """")
+            p.WaitForExit()
+        End Using
         Run("")
     End Sub
 
@@ -23,6 +30,7 @@ Public Class Site
         Dim psi As New ProcessStartInfo("/bin/sh", m_script & " " & arg) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("ESWEB10_PORT") = "8093"
         psi.EnvironmentVariables("ESWEB10_RUN") = m_run
+        psi.EnvironmentVariables("ESWEB10_ROOT") = Me.Root
         Using p = Process.Start(psi)
             p.StandardOutput.ReadToEnd()
             p.WaitForExit()
@@ -35,6 +43,7 @@ Public Class Site
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Run("stop")
+        Directory.Delete(m_run, True)
     End Sub
 End Class
 
@@ -76,6 +85,28 @@ Public Class DataQueryTests
             Dim body As String = resp.Content.ReadAsStringAsync().Result
             Assert.Equal(Net.HttpStatusCode.InternalServerError, resp.StatusCode)
             Assert.Contains("soap:Fault", body)
+        End Using
+    End Sub
+
+    ''' <summary>A caller named in WebServiceConfig.xml gets a user's to-do list (ES_v_WiTodoS) from the application database, through WsCore and cESDbQueryRepo.</summary>
+    <Fact>
+    Public Sub ACallerOfTheServiceConfigurationGetsAUsersToDoList()
+        m_site.AppSql("insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('WT1', 0, 1, 'Admin', localtimestamp, 'Check the delivery note')")
+        m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT1', 1, 0)")
+        File.WriteAllText(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10", "WebServiceConfig.xml"),
+            "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users><User name=""crm"" password=""s3"" /></Users></Security></WebServiceConfig>")
+        Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
+            "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>crm</User><Password>s3</Password></MySoapHeader></soap:Header>" &
+            "<soap:Body><GetToDoListByLoginName xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db><loginName>Admin</loginName><outerFields></outerFields><orderBy></orderBy></GetToDoListByLoginName></soap:Body></soap:Envelope>"
+        Using c = m_site.Client()
+            Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
+            req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")
+            req.Headers.Add("SOAPAction", """http://www.dormero.com/GetToDoListByLoginName""")
+            Dim resp = c.SendAsync(req).Result
+            Dim body As String = resp.Content.ReadAsStringAsync().Result
+            Assert.True(resp.StatusCode = Net.HttpStatusCode.OK, body)
+            Assert.Contains("GetToDoListByLoginNameResponse", body)
+            Assert.True(body.Contains("Check the delivery note"), body)
         End Using
     End Sub
 End Class

@@ -14,6 +14,7 @@ Public Class AppSite
     Inherits Site
     Public Const AppDb As String = "esweb10_app"
     Public Const AppId As Integer = 903
+    Private ReadOnly m_sys As CESTypeConnState
 
     Public Sub New()
         Dim ini As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini")
@@ -24,6 +25,12 @@ Public Class AppSite
         Create(idbm, sys, AppDb, "ESApp.ini")
         Exec(Dba(sys, "ESSystem"), "delete from ES_Application where AppId = " & AppId)
         Exec(Dba(sys, "ESSystem"), String.Format("insert into ES_Application (Db, AppId, AppName, CreTime) values ('{0}', {1}, '{0}', localtimestamp)", AppDb, AppId))
+        m_sys = sys
+    End Sub
+
+    ''' <summary>Runs SQL in the application database.</summary>
+    Public Sub AppSql(sql As String)
+        Exec(Dba(m_sys, AppDb), sql)
     End Sub
 
     Private Shared Sub Create(idbm As IDBM20, sys As CESTypeConnState, db As String, iniFile As String)

@@ -3870,6 +3870,21 @@ left join ES_WfTask k on k.tid = w.tid
 left join ES_RepCase c on c.rcid = w.rcid
 where w.State = 1
 ;
+-- ES_v_WiTodoS (the to-do list of DataQuery.asmx, cESDbQueryRepo.GetToDoList): each open work item with each user who has it
+-- to do; the case's first filler and fill date as Fst*. The code names no source for StateDesc; NULL here.
+create or replace view ES_v_WiTodoS as
+select u.UserLogin as UserLoginName, u.UserName, w.WiId, f.UserLogin as FstLoginName, f.UserName as FstUserName, c.FillDate as FstCreDate,
+    w.CreDate, b.UserLogin as CreByLoginName, w.CreByName, w.WiDesc, k.TName, p.RtName, w.DlDate, cast(null as varchar) as StateDesc, w.RcId
+from ES_WorkItem w
+join ES_WiTodo t on t.wiid = w.wiid
+join ES_User u on u.userid = t.userid
+left join ES_User b on b.userid = w.CreBy
+left join ES_RepCase c on c.rcid = w.rcid
+left join ES_User f on f.userid = c.fillUser
+left join ES_WfTask k on k.tid = w.tid
+left join ES_Tmp p on p.rtid = k.rtid
+where w.State = 0
+;
 create or replace view ES_v_Witodo as
 select t.WiId, t.UserId, u.UserName, u.AccState, u.Email, u.OrdNum
 from ES_WiTodo t
