@@ -88,25 +88,39 @@ Public Class DataQueryTests
         End Using
     End Sub
 
+    ''' <summary>Calls a web method as a caller that WebServiceConfig.xml lists; returns the answer, which must be no fault.</summary>
+    Private Function AskAsListedCaller(method As String, args As String) As String
+        File.WriteAllText(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10", "WebServiceConfig.xml"),
+            "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users><User name=""crm"" password=""s3"" /></Users></Security></WebServiceConfig>")
+        Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
+            "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>crm</User><Password>s3</Password></MySoapHeader></soap:Header>" &
+            "<soap:Body><" & method & " xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db>" & args & "</" & method & "></soap:Body></soap:Envelope>"
+        Using c = m_site.Client()
+            Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
+            req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")
+            req.Headers.Add("SOAPAction", """http://www.dormero.com/" & method & """")
+            Dim resp = c.SendAsync(req).Result
+            Dim body As String = resp.Content.ReadAsStringAsync().Result
+            Assert.True(resp.StatusCode = Net.HttpStatusCode.OK, body)
+            Return body
+        End Using
+    End Function
+
     ''' <summary>A caller named in WebServiceConfig.xml gets a user's to-do list (ES_v_WiTodoS) from the application database, through WsCore and cESDbQueryRepo.</summary>
     <Fact>
     Public Sub ACallerOfTheServiceConfigurationGetsAUsersToDoList()
         m_site.AppSql("insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('WT1', 0, 1, 'Admin', localtimestamp, 'Check the delivery note')")
         m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT1', 1, 0)")
-        File.WriteAllText(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10", "WebServiceConfig.xml"),
-            "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users><User name=""crm"" password=""s3"" /></Users></Security></WebServiceConfig>")
-        Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
-            "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>crm</User><Password>s3</Password></MySoapHeader></soap:Header>" &
-            "<soap:Body><GetToDoListByLoginName xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db><loginName>Admin</loginName><outerFields></outerFields><orderBy></orderBy></GetToDoListByLoginName></soap:Body></soap:Envelope>"
-        Using c = m_site.Client()
-            Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
-            req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")
-            req.Headers.Add("SOAPAction", """http://www.dormero.com/GetToDoListByLoginName""")
-            Dim resp = c.SendAsync(req).Result
-            Dim body As String = resp.Content.ReadAsStringAsync().Result
-            Assert.True(resp.StatusCode = Net.HttpStatusCode.OK, body)
-            Assert.Contains("GetToDoListByLoginNameResponse", body)
-            Assert.True(body.Contains("Check the delivery note"), body)
-        End Using
+        Dim body As String = AskAsListedCaller("GetToDoListByLoginName", "<loginName>Admin</loginName><outerFields></outerFields><orderBy></orderBy>")
+        Assert.True(body.Contains("Check the delivery note"), body)
+    End Sub
+
+    ''' <summary>A template's reports (ES_v_Reports) come a page at a time, newest first.</summary>
+    <Fact>
+    Public Sub ReportsByTemplateNameComeAPageAtATime()
+        m_site.AppSql("insert into ES_Tmp (RtId, RtName) values ('RT1', 'Orders')")
+        m_site.AppSql("insert into ES_RepCase (RcId, RtId, RcDesc, FillDate, fillUser) values ('RC1', 'RT1', 'Order of May', timestamp '2026-05-02', 1), ('RC2', 'RT1', 'Order of June', timestamp '2026-06-02', 1)")
+        Dim body As String = AskAsListedCaller("GetReportsByName", "<reportName>Orders</reportName><queryParams></queryParams><outerFields></outerFields><orderBy></orderBy><perPage>1</perPage><page>2</page>")
+        Assert.True(body.Contains("Order of May") AndAlso Not body.Contains("Order of June"), body)
     End Sub
 End Class

@@ -3885,6 +3885,16 @@ left join ES_WfTask k on k.tid = w.tid
 left join ES_Tmp p on p.rtid = k.rtid
 where w.State = 0
 ;
+-- ES_v_Reports (the reports of DataQuery.asmx, cESDbQueryRepo.GetReports): each case with its template's name, its first
+-- filler and fill date as Fst*, its last as Lst*.
+create or replace view ES_v_Reports as
+select c.RcId, c.RcDesc, p.RtName, f.UserLogin as FstLoginName, f.UserName as FstUserName, c.FillDate as FstCreDate,
+    l.UserLogin as LstLoginName, l.UserName as LstUserName, c.LstFillDate as LstUpdDate, c.State
+from ES_RepCase c
+left join ES_Tmp p on p.rtid = c.rtid
+left join ES_User f on f.userid = c.fillUser
+left join ES_User l on l.userid = c.LstFiller
+;
 create or replace view ES_v_Witodo as
 select t.WiId, t.UserId, u.UserName, u.AccState, u.Email, u.OrdNum
 from ES_WiTodo t
