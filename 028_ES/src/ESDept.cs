@@ -75,6 +75,19 @@ public class ESDept : BOItem
     /// 层级
     /// </summary>
     public int Level { get; set; }
+    /// <summary>The web's names for Id, SuperId (as text), OrdNum and DispName.</summary>
+    public int DeptId { get { return Id; } set { Id = value; } }
+    public string PId { get { return SuperId.ToString(); } }
+    public int Ord { get { return OrdNum; } set { OrdNum = value; } }
+    public string NickName { get { return DispName; } set { DispName = value; } }
+    /// <summary>Short name, icon, phone and location (columns of ES_Dept); DType 1 for an organization.</summary>
+    public string SN { get; set; }
+    public string Icon { get; set; }
+    public string Mobile { get; set; }
+    public string Loc { get; set; }
+    public int DType { get { return IsOrg ? 1 : 0; } }
+    /// <summary>Whether sub-departments stand under it (set by ESDeptRepo.GetList).</summary>
+    public bool HasSon { get; set; }
     //loadFromDB时保存的信息，作为新增或修改后的旧对象
     internal int DeptId_0 { get; set; }
     /// <summary>

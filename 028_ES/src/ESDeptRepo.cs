@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using CLDBCommon;
 
 /// <summary>
@@ -26,6 +27,10 @@ public class ESDeptRepo : BOSet
         AddFldInMain("IsOuter", ESDataTypes.Int);
         AddFldInMain("OrdNum", ESDataTypes.Int);
         AddFldInMain("LinkId", ESDataTypes.Int);
+        AddFldInMain("SN", ESDataTypes.Str);
+        AddFldInMain("Icon", ESDataTypes.Str);
+        AddFldInMain("Mobile", ESDataTypes.Str);
+        AddFldInMain("Loc", ESDataTypes.Str);
     }
 
     private ESDept GetDept(int i)
@@ -42,6 +47,10 @@ public class ESDeptRepo : BOSet
         d.IsOuter = MainTable.GetFldValue<int>("IsOuter", i) == 1;
         d.OrdNum = MainTable.GetFldValue<int>("OrdNum", i);
         d.LinkId = MainTable.GetFldValue<int>("LinkId", i);
+        d.SN = MainTable.GetFldValue<string>("SN", i);
+        d.Icon = MainTable.GetFldValue<string>("Icon", i);
+        d.Mobile = MainTable.GetFldValue<string>("Mobile", i);
+        d.Loc = MainTable.GetFldValue<string>("Loc", i);
         d.DeptId_0 = d.Id;
         d.__n280381b4c8703632d91e387f();
         return d;
@@ -93,8 +102,13 @@ public class ESDeptRepo : BOSet
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
             ESDept d = GetDept(i);
-            list.Add(d.Id.ToString(), d, d.Id);
+            list.Add(d.No, d, d.Id);
         }
+        IESRecordset rs = m_oDba.ExecQuery("select distinct SuperId from ES_Dept", new cESParams());
+        HashSet<int> supers = new HashSet<int>();
+        for (; rs != null && !rs.eof; rs.MoveNext()) supers.Add(rs.get_fieldsInt(0, 0));
+        rs?.Dispose();
+        foreach (ESDept d in list) d.HasSon = supers.Contains(d.Id);
         return list;
     }
 
@@ -130,6 +144,14 @@ public class ESDeptRepo : BOSet
         {
             bool isNew = d.Id == 0;
             if (isNew) d.Id = DBHelper.GetSysId(db, CESEnum_SysId.SysIdDeptId);
+            else if (!d.ExistsInDB)
+            {
+                cESParams ep = new cESParams();
+                ep.SetInt(0, "DeptId", d.Id);
+                IESRecordset ers = db.ExecQuery("select DeptId from ES_Dept where DeptId = ?", ep);
+                isNew = ers.eof;
+                ers.Dispose();
+            }
             string superPath = ".", superFullName = "";
             if (d.SuperId != 0)
             {
@@ -167,6 +189,16 @@ public class ESDeptRepo : BOSet
             SetErr("Error in ESDeptRepo.Save: " + e.Message);
             return false;
         }
+    }
+
+    /// <summary>Saves each department (parents before their children, as the list holds them); stops at the first error.</summary>
+    public bool Save(ESDepts depts)
+    {
+        foreach (ESDept d in depts)
+        {
+            if (!Save(d)) return false;
+        }
+        return true;
     }
 
     /// <summary>The ids (joined by commas) of the users holding the "Dept Admin" role for the department.</summary>
@@ -224,7 +256,7 @@ public class ESDeptRepo : BOSet
     }
 
     /// <summary>Deletes the department deptId, which must hold no users and no sub-departments.</summary>
-    public bool Delete(string deptId, IDBAccessor dba)
+    public bool Delete(string deptId, IDBAccessor dba = null)
     {
         IDBAccessor db = dba ?? m_oDba;
         int id;

@@ -16,6 +16,11 @@ namespace ESEnum
         RepCaseUsed = 3
     }
 
+    /// <summary>How a delete task deletes (the task list compares it by number).</summary>
+    public enum CESEnum_DeleteType
+    {
+    }
+
     /// <summary>ES_Tmp.IfCheckout.</summary>
     public enum CESEnum_YesOrNot
     {

@@ -12,6 +12,8 @@ public class CESType_ResaveStep
     public int StepNo;
     internal int TaskId;
     public string RtId = "";
+    /// <summary>The form re-saved (RtId).</summary>
+    public string TableId { get { return RtId; } set { RtId = value; } }
     public bool HasCond;
     public string CondExp = "";
     public string CondSpec = "";

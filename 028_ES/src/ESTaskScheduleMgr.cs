@@ -737,6 +737,8 @@ public class ESAutoTask : BOItem
 	public ESSchedule Schedule = new ESSchedule();
 	public bool Enable = true;				// 是否启用
 	public bool HasSche = false;			// 是否有定义计划时间
+	/// <summary>The schedule as text (empty when it has no cycle).</summary>
+	public string CronDesc { get { return Schedule.Cycle <= 0 ? "" : Schedule.Description(); } }
 	private int mID = 0;					// 服务端读取的任务ID
 	private int mID_0 = 0;					// 保存任务时，服务端通过参数返回ID
 	public int Id									// IDataID服务端数据处理时使用

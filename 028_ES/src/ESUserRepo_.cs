@@ -1138,4 +1138,6 @@ public partial class ESUserRepo : BOSet
 
         // ObmeNix's spellings: by login (0 falls back to it), by mobile phone, by the mini program's open id.
         USER_LOGIN = 0, UserLogin = 0, Mobile = mobilePhone, Cm = openId,
+        // EsWeb's LDAP import: a directory user by login.
+        eCESEnum_UserLDUser = 0,
     }

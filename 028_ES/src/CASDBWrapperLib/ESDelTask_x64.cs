@@ -9,6 +9,8 @@ namespace CASDBWrapperLib
         public string CondExp = "";
         public string CondSpec = "";
         public string RtId = "";
+        /// <summary>The form the step deletes from (RtId).</summary>
+        public string Operand { get { return RtId; } set { RtId = value; } }
         public int StepNo;
         internal int TaskId;
         internal int _rRow = 0;
@@ -43,6 +45,12 @@ namespace CASDBWrapperLib
         }
 
         private List<CESType_DelStep> _steps = new List<CESType_DelStep>();
+
+        /// <summary>The form of the first step, the task's type and description as the task list shows them.</summary>
+        public string TableId { get { return _steps.Count > 0 ? _steps[0].RtId : ""; } }
+        public CESEnum_AutoTaskType Type { get { return TaskType; } }
+        public string Explain { get { return Description; } }
+        public ESEnum.CESEnum_DeleteType DeleteType;
     }
     public class ESDelTasks : BOList<ESDelTask> { }
 }

@@ -93,6 +93,7 @@ namespace CommonLib
         ,
         ldapUser = 3,
         Admin = General,
+        eCESEnum_UTypeDomain = DomainUser, eCESEnum_UTypeLDUser = ldapUser,
     }
 
     public struct CESType_SysVar

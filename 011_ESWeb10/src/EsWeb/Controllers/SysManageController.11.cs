@@ -26,7 +26,7 @@ namespace EsWeb.Controllers
         {
             ESGlobalSafeRepo repo = new ESGlobalSafeRepo();
             repo.Connect(thisConn.m_stateForEsCore3);
-            ESType.CESType_AclRule aclRule = repo.GetAclRule();
+            CESType_AclRule aclRule = repo.GetAclRule();
 
             if (aclRule == null)
             {
@@ -83,7 +83,7 @@ namespace EsWeb.Controllers
         {
             ESGlobalSafeRepo repo = new ESGlobalSafeRepo();
             repo.Connect(thisConn.m_stateForEsCore3);
-            ESType.CESType_AclRule aclRule = repo.GetAclRule();
+            CESType_AclRule aclRule = repo.GetAclRule();
             aclRule.RWScope = ConvertHelper.ToInt32(Request["RWScope"]);
             aclRule.RWDeptSet = ConvertHelper.ToInt32(Request["RWDeptSet"]);
             // RWRoleSet is stored as 1 or 0, while the other two flags below are stored as
@@ -151,7 +151,7 @@ namespace EsWeb.Controllers
             int delTmpType = ConvertHelper.ToInt32(Request["delTmpType"]);
             // For the ESSystem database the last argument is always false. Elsewhere it is true
             // only when option is 0.
-            if (!repo.Save(delTmpNeedPwd, delTmpDataNeedPwd, false, allowUnprotect, txtNew, (ESEnum.CESEnum_PwdType)delTmpType, delPwd, (st.db == "ESSystem") ? false : option == 0))
+            if (!repo.Save(delTmpNeedPwd, delTmpDataNeedPwd, false, allowUnprotect, txtNew, (CESEnum_PwdType)delTmpType, delPwd, (st.db == "ESSystem") ? false : option == 0))
             {
                 EchoError(repo);
             }
@@ -204,13 +204,13 @@ namespace EsWeb.Controllers
                 // is saved and the repository decides on the clash.
                 if (!repo.CheckUnique(user, ref repeatLogin))
                 {
-                    ESUser user_ = repo.GetOne(user.Login, ESEnum.CESEnum_UserFilterType.eCESEnum_UserLDUser);
+                    ESUser user_ = repo.GetOne(user.Login, CESEnum_UserFilterType.eCESEnum_UserLDUser);
                     if (user_ != null)
                     {
                         user = user_;
                     }
                 }
-                user.UType = ESEnum.CESEnum_UserType.eCESEnum_UTypeLDUser;
+                user.UType = CESEnum_UserType.eCESEnum_UTypeLDUser;
                 user.LdDn = userLogin.LdDn;
                 user.Name = userLogin.Name;
                 //更新部门
@@ -628,7 +628,7 @@ namespace EsWeb.Controllers
                 // for every imported domain user.
                 esUser.Login = string.IsNullOrWhiteSpace(user.Login) ? user.Name : user.Login;
                 esUser.Name = user.Name;
-                esUser.UType = ESEnum.CESEnum_UserType.eCESEnum_UTypeDomain;
+                esUser.UType = CESEnum_UserType.eCESEnum_UTypeDomain;
                 esUser.Domain = domainName;
                 esUser.DispName = esUser.Name;
                 esUser.UserDesc = user.UserDesc;

@@ -635,7 +635,7 @@ namespace EsWeb.Controllers
                     {
                         // An empty id list is reported as an error saying there are no forms to
                         // resave.
-                        EchoError(-1, AppResource.LoadResString("R84732", "没有需要重存的表单"));
+                        EchoError(-1, ResourceExternal.LoadResString("R84732", "没有需要重存的表单"));
                     }
                     break;
                 case CESEnum_AutoTaskType.InitData:

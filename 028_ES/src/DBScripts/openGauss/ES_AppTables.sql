@@ -639,6 +639,10 @@ create table if not exists ES_Dept (
     IsOuter int,
     OrdNum int,
     LinkId int,
+    SN varchar(50),
+    Icon varchar(200),
+    Mobile varchar(50),
+    Loc varchar(200),
     primary key (DeptId)
 )
 ;

@@ -20,6 +20,8 @@ namespace EsWeb.Models
     {
         public string PUUID;
         public string SYNCODE;
+        /// <summary>1: departments missing from the message are neither deleted nor their users handed over.</summary>
+        public int NOTDELNOGIVE;
         public List<T> DATAINFO = new List<T>();
     }
 

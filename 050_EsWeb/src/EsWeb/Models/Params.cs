@@ -215,7 +215,7 @@ namespace EsWeb.Models
         public LoginSetting Login { get; set; } = new LoginSetting();
         public HomeLayout Home { get; set; } = new HomeLayout();
         public WebSettingLayout Layout { get; set; } = new WebSettingLayout();
-        public string Ads { get; set; }
+        public List<Ad> Ads { get; set; }
     }
 
     public class WebSettingLayout

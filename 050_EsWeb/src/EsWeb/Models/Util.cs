@@ -595,6 +595,34 @@ namespace EsWeb.Models
             return dt;
         }
 
+        /// <summary>
+        /// As ToDataTable; with treeFlds (the group columns in their order, "F1,F2") the rows become the tree of their
+        /// distinct values (k the path of values joined by "/", v the value, fk the parent's k).
+        /// </summary>
+        public static DataTable ToDataTable(this IESRecordset rs, IEnumerable<string> linkFlds, string treeFlds)
+        {
+            var dt = rs.ToDataTable(linkFlds);
+            if (string.IsNullOrEmpty(treeFlds)) return dt;
+            var cols = treeFlds.Split(',').Where(c => dt.Columns.Contains(c)).ToList();
+            var tree = new DataTable();
+            tree.Columns.Add("k");
+            tree.Columns.Add("v");
+            tree.Columns.Add("fk");
+            var seen = new HashSet<string>();
+            foreach (DataRow r in dt.Rows)
+            {
+                string parent = "";
+                foreach (var c in cols)
+                {
+                    string v = Convert.ToString(r[c]);
+                    string k = parent == "" ? v : parent + "/" + v;
+                    if (seen.Add(k)) tree.Rows.Add(k, v, parent);
+                    parent = k;
+                }
+            }
+            return tree;
+        }
+
         /// <summary>One page of a table with its total, as the lists of the client read it.</summary>
         public static object MakeDataPage(DataTable dt, int page, int size, int total, object extra = null)
         {
@@ -608,21 +636,21 @@ namespace EsWeb.Models
             return extra == null ? result : Mixin(result, extra);
         }
 
-        /// <summary>The rows of table (k, v, fk) as a tree: each node { id, text, children }.</summary>
-        public static List<object> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
+        /// <summary>The rows of table (k, v, fk) as a tree of StdTreeItemParam (Id, Name, Parent, Children).</summary>
+        public static List<StdTreeItemParam> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
         {
-            var nodes = dt.Rows.Cast<DataRow>().Select(r => new
+            var nodes = dt.Rows.Cast<DataRow>().Select(r => new StdTreeItemParam
             {
-                id = Convert.ToString(r[key]),
-                text = Convert.ToString(r[text]),
-                pid = dt.Columns.Contains(parent) ? Convert.ToString(r[parent]) : "",
-                children = new List<object>()
+                Id = Convert.ToString(r[key]),
+                Name = Convert.ToString(r[text]),
+                Parent = dt.Columns.Contains(parent) ? Convert.ToString(r[parent]) : "",
+                Children = new List<StdTreeItemParam>()
             }).ToList();
-            var byId = nodes.GroupBy(x => x.id).ToDictionary(g => g.Key, g => g.First());
-            var roots = new List<object>();
+            var byId = nodes.GroupBy(x => x.Id).ToDictionary(g => g.Key, g => g.First());
+            var roots = new List<StdTreeItemParam>();
             foreach (var n in nodes)
             {
-                if (!string.IsNullOrEmpty(n.pid) && n.pid != n.id && byId.TryGetValue(n.pid, out var p)) p.children.Add(n);
+                if (!string.IsNullOrEmpty(n.Parent) && n.Parent != n.Id && byId.TryGetValue(n.Parent, out var p)) p.Children.Add(n);
                 else roots.Add(n);
             }
             return roots;
