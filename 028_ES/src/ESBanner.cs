@@ -38,6 +38,7 @@ public class cESBanner : BOItem {
     public string BannerName = "";
     public string BannerNo = "";
     public int OrdNo = 0;
+    public int Ord { get { return OrdNo; } set { OrdNo = value; } }
     public bool ShowLeftTree = false;
     public bool AutoExpand = false;
     public bool HideFolder = false;

@@ -833,7 +833,7 @@ public partial class ESUserRepo : BOSet
     /// </summary>
     /// <param name="maindb">主库</param>
     /// <returns></returns>
-    public bool SynchronousUserToOtherdb(string maindb)
+    public bool SynchronousUserToOtherdb(string maindb = "")
     {
         bool blnSavePoint = false;
         try

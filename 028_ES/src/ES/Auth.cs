@@ -20,6 +20,9 @@ namespace ES
         public string Db="";
         public string DbPath="";
         public string Icon="";
+        /// <summary>1 for the mobile app's own application, and for one that may not be deleted (columns of ES_Application).</summary>
+        public int IsPhone;
+        public int NotAllowDel;
         /// <summary>
         /// Defaults to All unless it is set to another role.
         /// </summary>

@@ -320,7 +320,7 @@ namespace EsWeb.Controllers
         [AuthAttribute("Admin,NfsAdmin", Clear = true)]//ESSys管理员,NFS管理员
         public ApiResult GetNfsTmps()
         {
-            cTmpRepo repo = new ESDm.cTmpRepo();
+            cTmpRepo repo = new cTmpRepo();
             repo.Connect(thisConn.m_stateForEsCore3, "", "");
             cTmps tmps = repo.GetAll_ExistPicOrLink();
             return Api(tmps);

@@ -29,7 +29,7 @@ namespace EsWeb.Controllers
         public ApiResult GetDept(int global = 0, int Id = 0)
         {
             //根据部门 ID，获取部门及其属性扩展项的值
-            int id = Api.GetRequestInt("Id");
+            int id = Id;
             //前端执行GetDept()不传参数时，id传0，进入新建部门页面
             ESDept dept = new ESDept();
             if (id != 0)
@@ -304,9 +304,9 @@ namespace EsWeb.Controllers
         /// <returns></returns>
         public ApiResult MoveDept()
         {
-            int deptId = Api.GetRequestInt("deptId");
-            int global = Api.GetRequestInt("global");
-            string moveOp=Api.GetRequest("moveOp");
+            int deptId = Request["deptId"].ToInt();
+            int global = Request["global"].ToInt();
+            string moveOp=Request["moveOp"];
             string msg = string.Empty;
             List<ESDept> depts = GetDeptList("", ref msg, global);
             if (depts == null || !string.IsNullOrWhiteSpace(msg))
@@ -548,8 +548,8 @@ namespace EsWeb.Controllers
         /// <returns></returns>
         public ApiResult ImportAppDepts()
         {
-            bool importCoverOriginalDept = Api.GetRequestBool("importCoverOriginalDept");
-            List<EsWeb.Models.ImportDept> serverDepts = Api.jss.Deserialize<List<EsWeb.Models.ImportDept>>(Request["postJson"]);
+            bool importCoverOriginalDept = Request["importCoverOriginalDept"].ToBoolean();
+            List<EsWeb.Models.ImportDept> serverDepts = Newtonsoft.Json.JsonConvert.DeserializeObject<List<EsWeb.Models.ImportDept>>(Request["postJson"]);
             //extractZipPath传递是要读取的文件
             string extractZipPath = Request["extractZipPath"];
 

@@ -35,6 +35,8 @@ namespace Fenritia.Common.Tools
             AddFldInMain("MultiPwd", CLDBCommon.ESDataTypes.edtNumber, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
             AddFldInMain("MaxUn", CLDBCommon.ESDataTypes.edtNumber, GetDisplayName(Enum_DispName.ES_HomeInfo_Id));
             AddFldInMain("Icon", CLDBCommon.ESDataTypes.edtPic, "");
+            AddFldInMain("IsPhone", CLDBCommon.ESDataTypes.edtNumber, "");
+            AddFldInMain("NotAllowDel", CLDBCommon.ESDataTypes.edtNumber, "");
             // Alias and AppName are alternate keys, and these are what CheckUnique tests.
             MainTable.AddAk("Alias");
             MainTable.AddAk("AppName");
@@ -184,6 +186,8 @@ namespace Fenritia.Common.Tools
             app.CreTime = MainTable.GetFldValue<DateTime>("CreTime", index);
             app.MultiPwd = (MainTable.GetFldValue<int>("MultiPwd", index) != 0);
             app.MaxUn = MainTable.GetFldValue<int>("MaxUn", index);
+            app.IsPhone = MainTable.GetFldValue<int>("IsPhone", index);
+            app.NotAllowDel = MainTable.GetFldValue<int>("NotAllowDel", index);
             app.Icon = MainTable.GetFldSource("Icon", index);
             // When the icon was loaded into a temp file, it is moved to the work directory under
             // the name AppIcon_<AppId>, for example AppIcon_12. The existing file is deleted first
@@ -237,6 +241,8 @@ namespace Fenritia.Common.Tools
             }
             MainTable.SetFldValue("MultiPwd", app.MultiPwd ? 1 : 0, index);
             MainTable.SetFldValue("MaxUn", app.MaxUn, index);
+            MainTable.SetFldValue("IsPhone", app.IsPhone, index);
+            MainTable.SetFldValue("NotAllowDel", app.NotAllowDel, index);
             MainTable.SetFldValue("Icon", "", index, false, app.Icon, Enum_FldValueState.normal, true, false, true);
         }
         public void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")

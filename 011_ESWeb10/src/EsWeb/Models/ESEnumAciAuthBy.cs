@@ -1,0 +1,9 @@
+namespace EsWeb.Models
+{
+    /// <summary>Whom a right (cBOAci.AuthBy) is given to: a role (0) or a user.</summary>
+    public enum ESEnumAciAuthBy
+    {
+        role = 0,
+        user = 1
+    }
+}
