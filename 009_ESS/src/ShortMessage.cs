@@ -7,6 +7,8 @@ public class CESType_Sm : BOItem
 {
     public int SmId;
     public int SmId_0;
+    /// <summary>The message's id in the queue (SmId).</summary>
+    public int SmsQId { get { return SmId; } set { SmId = value; } }
     public string MobilePhone;
     public string SmText;
     public int AppId;

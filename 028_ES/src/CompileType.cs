@@ -1075,6 +1075,10 @@ public enum CESEnum_SysOpInterval : int {
     eSysOpSendSms = 4,
     eSysOpSendMail = 5,
     eSysOpMakeNotice = 6,
+    // The query limits and the log's keep time (shown only with the feature licence).
+    DataMaxQueryRows = 7,
+    DataQueryDays = 8,
+    LogDays = 9,
 }
 /// <summary>
 /// unknown is 0, so a style that was never set is not mistaken for a real layout.

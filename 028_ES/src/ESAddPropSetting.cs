@@ -30,6 +30,15 @@ public class ESAddPropSetting : BOItem
     public string DefaultVal = "";
     public bool PersonalCanUpd;
     public bool ShowInList;
+    /// <summary>Whose property it is (CESEnum_BelongType, set by ESAddPropSettingRepo.GetAll); DataSource the same as BOBase_GOB's object type.</summary>
+    public int BelongType;
+    public int DataSource { get { return BelongType; } }
+    /// <summary>The fill standard of the property (StdId) as text.</summary>
+    public string FillStdIds { get { return StdId.ToString(); } }
+    /// <summary>Kept out of lists, kind of database column, and locking: the settings tables hold none of them (all off).</summary>
+    public bool IsForbidden;
+    public int DbType;
+    public CESEnum_LckType LckType;
 
     //DB struc name
     private string _RealName;
@@ -91,6 +100,28 @@ public class ESAddPropSetting : BOItem
 
 }
 
+
+/// <summary>Whose added property a setting is.</summary>
+public enum CESEnum_BelongType
+{
+    User = 0,
+    Dept = 1
+}
+
+/// <summary>How a property's value is locked while it is edited.</summary>
+public enum CESEnum_LckType
+{
+    Optimistic = 0,
+    Pessimistic = 1
+}
+
+/// <summary>The object types an added property belongs to (ESAddPropSetting.DataSource); no setting here is of type Xq.</summary>
+public static class BOBase_GOB
+{
+    public const int ObjType_User = (int)CESEnum_BelongType.User;
+    public const int ObjType_Dept = (int)CESEnum_BelongType.Dept;
+    public const int ObjType_Xq = 2;
+}
 
 public class ESAddPropSettings : BOList<ESAddPropSetting>
 {

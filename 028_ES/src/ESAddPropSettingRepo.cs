@@ -375,6 +375,7 @@ public class ESAddPropSettingRepo : BOSet
             for (i = 0; i < MainTable.RecordNum; i++)
             {
                 tItem = GetObj_(i, isUser);
+                tItem.BelongType = (int)(isUser ? CESEnum_BelongType.User : CESEnum_BelongType.Dept);
                 t.Add(tItem.Name, tItem, tItem.Id);
                 // dtId ends with the DtId of the last row read. With no rows it keeps the caller's
                 // value.

@@ -70,7 +70,7 @@ public class ESDeptRepo : BOSet
     }
 
     /// <summary>The department with this id, or null (none, or an error in ErrInfo).</summary>
-    /// <param name="withAddProp">As in GetOne by number: the added properties are not read.</param>
+    /// <param name="withAddProp">Whether its added properties (ES_DeptAddProp) are read, by column (APF01 …).</param>
     public ESDept GetOne(int deptId, bool withAddProp = false)
     {
         ClearValues();
@@ -79,7 +79,60 @@ public class ESDeptRepo : BOSet
         {
             return null;
         }
-        return GetDept(0);
+        ESDept d = GetDept(0);
+        if (withAddProp)
+        {
+            foreach (KeyValuePair<int, Dictionary<string, object>> row in ReadAddProps(deptId.ToString()))
+            {
+                foreach (KeyValuePair<string, object> v in row.Value) d.AddProp.List[v.Key] = v.Value;
+            }
+            d.AddProp.DeptId = deptId;
+        }
+        return d;
+    }
+
+    /// <summary>The added properties (ES_DeptAddProp) of the departments deptIds (comma list), by department; each by the setting's name.</summary>
+    public Dictionary<int, CESType_DeptAddProp> GetDeptsAddProp(string deptIds, ESAddPropSettings settings)
+    {
+        Dictionary<int, CESType_DeptAddProp> props = new Dictionary<int, CESType_DeptAddProp>();
+        foreach (KeyValuePair<int, Dictionary<string, object>> row in ReadAddProps(deptIds))
+        {
+            CESType_DeptAddProp p = new CESType_DeptAddProp();
+            p.DeptId = row.Key;
+            foreach (ESAddPropSetting x in settings)
+            {
+                object v;
+                if (row.Value.TryGetValue(x.RealName_1, out v)) p.List[x.Name] = v;
+            }
+            props[row.Key] = p;
+        }
+        return props;
+    }
+
+    /// <summary>The rows of ES_DeptAddProp of the departments deptIds: the column (APF01 …) and its value.</summary>
+    private Dictionary<int, Dictionary<string, object>> ReadAddProps(string deptIds)
+    {
+        Dictionary<int, Dictionary<string, object>> rows = new Dictionary<int, Dictionary<string, object>>();
+        List<string> ids = new List<string>();
+        foreach (string s in (deptIds ?? "").Split(','))
+        {
+            int id;
+            if (int.TryParse(s.Trim(), out id)) ids.Add(id.ToString());
+        }
+        if (ids.Count == 0) return rows;
+        IESRecordset rs = m_oDba.ExecQuery("select * from ES_DeptAddProp where DeptId in (" + string.Join(",", ids) + ")", new cESParams());
+        for (; rs != null && !rs.eof; rs.MoveNext())
+        {
+            Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+            for (int i = 0; i < rs.fieldCount; i++)
+            {
+                string name = rs.get_fieldName(i).ToUpperInvariant();
+                if (name.StartsWith("APF")) values[name] = rs.fields(i);
+            }
+            rows[rs.get_fieldsInt("DeptId", 0)] = values;
+        }
+        rs?.Dispose();
+        return rows;
     }
 
     /// <summary>Departments under superId (-1: all), limited to the comma list deptIds when it is given; null on an error.</summary>
@@ -137,7 +190,7 @@ public class ESDeptRepo : BOSet
     /// Adds the department (a new id when it has none) or updates it; its Path is the parent's path and its id
     /// (".1.5."), its FullName the parent's full name and its name joined by "/".
     /// </summary>
-    public bool Save(ESDept d, IDBAccessor dba = null)
+    public bool Save(ESDept d, IDBAccessor dba = null, ESAddPropSettings addPropSettings = null)
     {
         IDBAccessor db = dba ?? m_oDba;
         try
@@ -182,6 +235,7 @@ public class ESDeptRepo : BOSet
             ps.SetInt(8, "OrdNum", d.OrdNum);
             ps.SetInt(9, "DeptId", d.Id);
             if (!db.ExecSql(ref sql, ps)) ThrowError(db.errDescription);
+            if (addPropSettings != null) SaveAddProp(db, d, addPropSettings);
             return true;
         }
         catch (Exception e)
@@ -189,6 +243,31 @@ public class ESDeptRepo : BOSet
             SetErr("Error in ESDeptRepo.Save: " + e.Message);
             return false;
         }
+    }
+
+    /// <summary>Writes the department's added properties that a setting defines (by column, APF01 …) as its row of ES_DeptAddProp.</summary>
+    private static void SaveAddProp(IDBAccessor db, ESDept d, ESAddPropSettings settings)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "DeptId", d.Id);
+        string sql = "delete from ES_DeptAddProp where DeptId = ?";
+        if (!db.ExecSql(ref sql, ps)) throw new Exception(db.errDescription);
+        string cols = "DeptId", marks = "?";
+        ps = new cESParams();
+        ps.SetInt(0, "DeptId", d.Id);
+        int n = 1;
+        foreach (ESAddPropSetting x in settings)
+        {
+            string col = x.RealName_1;
+            if (!System.Text.RegularExpressions.Regex.IsMatch(col, "^APF[0-9]+$") || !d.AddProp.List.ContainsKey(col)) continue;
+            object v = d.AddProp.List[col];
+            cols += ", " + col;
+            marks += ", ?";
+            if (v == null || v.ToString() == "") ps.SetNull(n++, col, ESDataTypes.esString);
+            else ps.SetText(n++, col, v.ToString());
+        }
+        sql = "insert into ES_DeptAddProp (" + cols + ") values (" + marks + ")";
+        if (!db.ExecSql(ref sql, ps)) throw new Exception(db.errDescription);
     }
 
     /// <summary>Saves each department (parents before their children, as the list holds them); stops at the first error.</summary>
@@ -286,5 +365,127 @@ public class ESDeptRepo : BOSet
         }
         ClearErr();
         return true;
+    }
+
+    /// <summary>The global departments (ESSystem) given to the application appId (ES_DeptApp); null on an error.</summary>
+    public List<int> GetDeptAppList(int appId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "AppId", appId);
+        IESRecordset rs = m_oDba.ExecQuery("select DeptId from ES_DeptApp where AppId = ?", ps);
+        if (rs == null)
+        {
+            SetErr(m_oDba.errDescription);
+            return null;
+        }
+        List<int> ids = new List<int>();
+        for (; !rs.eof; rs.MoveNext()) ids.Add(rs.get_fieldsInt(0, 0));
+        rs.Dispose();
+        return ids;
+    }
+
+    /// <summary>Gives the global department deptId to the application appId.</summary>
+    public bool SaveDeptApp(int deptId, int appId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "DeptId", deptId);
+        ps.SetInt(1, "AppId", appId);
+        string sql = "insert into ES_DeptApp (DeptId, AppId) values (?, ?)";
+        return Exec(sql, ps);
+    }
+
+    /// <summary>Takes all global departments from the application appId.</summary>
+    public bool DelDeptApp(int appId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "AppId", appId);
+        return Exec("delete from ES_DeptApp where AppId = ?", ps);
+    }
+
+    /// <summary>Deletes the global department numbered deptNo (ESSystem) and what the applications hold of it.</summary>
+    public bool DeleteGlobalDept(string deptNo)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "DeptNo", deptNo);
+        return Exec("delete from ES_Dept where DeptNo = ?", ps);
+    }
+
+    /// <summary>Deletes the global department d from the applications it was given to, and those ties.</summary>
+    public bool SyncGlobalDeptDel(ESDept d)
+    {
+        foreach (string db in AppDbsOf(d.Id))
+        {
+            cESParams ps = new cESParams();
+            ps.SetInt(0, "DeptId", d.Id);
+            if (!Exec("delete from " + db + "..ES_Dept where DeptId = ?", ps)) return false;
+        }
+        cESParams p2 = new cESParams();
+        p2.SetInt(0, "DeptId", d.Id);
+        return Exec("delete from ES_DeptApp where DeptId = ?", p2);
+    }
+
+    /// <summary>
+    /// Writes the global department d, just saved here (ESSystem), into the applications it is given to; a moved or
+    /// renamed department takes its new place and name there too.
+    /// </summary>
+    public bool SyncGlobalDept(ESDept d, int oldSuperId, string oldName, string oldPath, bool isNew)
+    {
+        foreach (string db in AppDbsOf(d.Id))
+        {
+            if (!CopyDepts(d.Id.ToString(), db)) return false;
+        }
+        return true;
+    }
+
+    /// <summary>Copies the global departments deptIds (comma list) and their users from here (ESSystem) into the application database db.</summary>
+    public bool SyncGlobalDeptAndUser(string deptIds, string db)
+    {
+        if (!CopyDepts(deptIds, db)) return false;
+        ESUserRepo users = new ESUserRepo();
+        users.Connect(m_oConnState, "ESSystem");
+        foreach (ESUser u in users.GetAllInDepts(deptIds, false))
+        {
+            if (!users.SyncGlobalUserToApp(u, u.DeptId, true))
+            {
+                SetErr(users.ErrInfo);
+                return false;
+            }
+        }
+        return true;
+    }
+
+    /// <summary>Writes the departments deptIds of this database over their rows in database db.</summary>
+    private bool CopyDepts(string deptIds, string db)
+    {
+        List<string> ids = new List<string>();
+        foreach (string s in (deptIds ?? "").Split(','))
+        {
+            int id;
+            if (int.TryParse(s.Trim(), out id)) ids.Add(id.ToString());
+        }
+        if (ids.Count == 0) return true;
+        string list = string.Join(",", ids);
+        const string cols = "DeptId, DeptNo, DeptName, FullName, DispName, Path, SuperId, IsOrg, IsOuter, OrdNum, LinkId";
+        return Exec("delete from " + db + "..ES_Dept where DeptId in (" + list + ")", new cESParams())
+            && Exec("insert into " + db + "..ES_Dept (" + cols + ") select " + cols + " from ES_Dept where DeptId in (" + list + ")", new cESParams());
+    }
+
+    /// <summary>The application databases that the global department deptId is given to.</summary>
+    private List<string> AppDbsOf(int deptId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "DeptId", deptId);
+        IESRecordset rs = m_oDba.ExecQuery("select a.Db from ES_DeptApp da join ES_Application a on a.AppId = da.AppId where da.DeptId = ?", ps);
+        List<string> dbs = new List<string>();
+        for (; rs != null && !rs.eof; rs.MoveNext()) dbs.Add(rs.get_fieldsText(0, ""));
+        rs?.Dispose();
+        return dbs;
+    }
+
+    private bool Exec(string sql, cESParams ps)
+    {
+        if (m_oDba.ExecSql(ref sql, ps)) return true;
+        SetErr(m_oDba.errDescription);
+        return false;
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Collections.Generic;
 using CLDBCommon;
 using Newtonsoft.Json;
@@ -1247,5 +1248,310 @@ public partial class ESUserRepo : BOSet
         }
         m.MsgInfo.ESop = CESEnum_IMesop.esopLogin;
         cIMA.SendMsgNotify(m_oConnState, m);
+    }
+
+    /// <summary>Saves the global user u here (ESSystem); SyncGlobalUserToApp then writes it into the applications.</summary>
+    public bool SaveGlobalUser(ref ESUser u)
+    {
+        return Save(ref u, false, false, true);
+    }
+
+    /// <summary>Deletes the global user id here (ESSystem); Delete removes the users linked to it in the applications.</summary>
+    public bool DeleteGlobalUser(int id)
+    {
+        return Delete(id);
+    }
+
+    /// <summary>Deletes, in every application database, the users linked to the global user u.</summary>
+    public bool SyncGlobalUserDel(ESUser u)
+    {
+        try
+        {
+            SynchronousLinkedUser(u.Id.ToString());
+            return true;
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+    }
+
+    /// <summary>Adds or updates the users in one transaction; stops at the first error.</summary>
+    public bool ImportUsers(ESUsers users)
+    {
+        bool bt = false;
+        try
+        {
+            BeginTrans(ref bt);
+            for (int i = 0; i < users.Count; i++)
+            {
+                ESUser u = users[i];
+                if (!Save(ref u, false, false, true))
+                {
+                    ThrowError(ErrInfo);
+                }
+            }
+            return CommitTrans(ref bt);
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            RollbackTrans(ref bt);
+            return false;
+        }
+        finally
+        {
+            EndTrans(bt);
+        }
+    }
+
+    /// <summary>Adds or updates the global users here (ESSystem) and writes each into the applications.</summary>
+    public bool ImportGlobalUsers(ESUsers users)
+    {
+        if (!ImportUsers(users))
+        {
+            return false;
+        }
+        foreach (ESUser u in users)
+        {
+            if (!SyncGlobalUserToApp(u, u.DeptId, true))
+            {
+                return false;
+            }
+        }
+        return true;
+    }
+
+    /// <summary>The users of every application database (one entry each, not keyed), null on an error.</summary>
+    public ESUsers GetAllUsersInApps()
+    {
+        ESUsers all = new ESUsers();
+        foreach (string db in OtherAppDbs())
+        {
+            ESUserRepo tmpRepo = new ESUserRepo();
+            tmpRepo.Connect(m_oConnState, db, "");
+            ESUsers users = tmpRepo.GetAll();
+            if (users == null)
+            {
+                SetErr(tmpRepo.ErrInfo);
+                return null;
+            }
+            all.AddRange(users);
+        }
+        return all;
+    }
+
+    /// <summary>The users (column UserId) of the departments deptIds and their sub-departments.</summary>
+    public IESRecordset GetRsInDepts(string deptIds, ref string ordFlds, ref string styFlds)
+    {
+        string sql = "select u.UserId from ES_User u where u.DeptId in (select s.DeptId from ES_Dept s, ES_Dept p where p.DeptId in ("
+            + IdList(deptIds) + ") and (s.DeptId = p.DeptId or s.Path like p.Path || '%'))";
+        return m_oDba.ExecQuery(sql, new cESParams());
+    }
+
+    /// <summary>The designers (users with the designer's or the administrators' role), null on an error.</summary>
+    public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
+    {
+        IESRecordset rs = m_oDba.ExecQuery("select UserId from ES_v_UserSysRole where IsDesigner = 1 or IsAdmin = 1"
+            + " union select UserId from ES_v_UserRole where RoleName = 'Administrators'", new cESParams());
+        if (rs == null)
+        {
+            SetErr(m_oDba.errDescription);
+            return null;
+        }
+        List<string> ids = new List<string>();
+        for (; !rs.eof; rs.MoveNext()) ids.Add(rs.get_fieldsInt(0, 0).ToString());
+        rs.Dispose();
+        return GetList("", 0, -1, "", false, string.Join(",", ids));
+    }
+
+    /// <summary>
+    /// One page (pageIndex from 0, all when pageSize is 0) of the users of department deptId (0: all) and its
+    /// sub-departments whose name, login, phone or mail is like search, sorted by sort (order 1 ascending); count gets
+    /// the total, ordFlds the columns, styFlds none (no column is drawn as a picture).
+    /// </summary>
+    public IESRecordset GetRs(string deptId, string search, out int count, out string ordFlds, out string styFlds, int pageSize,
+        int pageIndex, string sort, int order, bool outerOnly, bool withDisabled)
+    {
+        ordFlds = "UserId,UserName,DispName,UserLogin,DeptId,DeptName,MobilePhone,Email,AccState,RoleNames,LinkId";
+        styFlds = "";
+        string where = " where 1 = 1";
+        cESParams ps = new cESParams();
+        int n = 0;
+        int id;
+        if (int.TryParse(deptId, out id) && id != 0)
+        {
+            where += " and u.DeptId in (select s.DeptId from ES_Dept s, ES_Dept p where p.DeptId = ? and (s.DeptId = p.DeptId or s.Path like p.Path || '%'))";
+            ps.SetInt(n++, "DeptId", id);
+        }
+        if (!string.IsNullOrEmpty(search))
+        {
+            where += " and (u.UserName like ? or u.UserLogin like ? or u.MobilePhone like ? or u.Email like ?)";
+            for (int i = 0; i < 4; i++) ps.SetText(n++, "Search" + i, search);
+        }
+        if (outerOnly) where += " and coalesce(u.IsOuter, 0) = 1";
+        if (!withDisabled) where += " and coalesce(u.AccState, 0) = 0";
+        string from = " from ES_User u left join ES_Dept d on d.DeptId = u.DeptId";
+        IESRecordset rs = m_oDba.ExecQuery("select count(*)" + from + where, ps);
+        count = rs == null ? 0 : rs.get_fieldsInt(0, 0);
+        rs?.Dispose();
+        string orderBy = ordFlds.Split(',').Contains(sort ?? "") ? sort + (order == 1 ? "" : " desc") : "u.OrdNum, u.UserId";
+        string sql = "select u.UserId, u.UserName, u.DispName, u.UserLogin, u.DeptId, d.DeptName, u.MobilePhone, u.Email, u.AccState, u.RoleNames, u.LinkId"
+            + from + where + " order by " + orderBy;
+        if (pageSize > 0) sql += " limit " + pageSize + " offset " + (pageSize * Math.Max(pageIndex, 0));
+        return m_oDba.ExecQuery(sql, ps);
+    }
+
+    /// <summary>The users (column UserId) holding a role of user userId, in department rootDeptId and below when it is given.</summary>
+    public IESRecordset GetUserLists(int userId, string rootDeptId, string exceptUserIds)
+    {
+        string sql = "select distinct b.UserId from ES_UserRole a join ES_UserRole b on b.RoleId = a.RoleId join ES_User u on u.UserId = b.UserId where a.UserId = ?";
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "UserId", userId);
+        if (!string.IsNullOrEmpty(rootDeptId))
+        {
+            sql += " and u.DeptId in (select s.DeptId from ES_Dept s, ES_Dept p where p.DeptId in (" + IdList(rootDeptId)
+                + ") and (s.DeptId = p.DeptId or s.Path like p.Path || '%'))";
+        }
+        return m_oDba.ExecQuery(sql, ps);
+    }
+
+    /// <summary>The extra properties of the users uIds (comma list), by user id.</summary>
+    public Dictionary<int, CESType_UserAddProp> GetUsersAddProp(string uIds, ESAddPropSettings settings)
+    {
+        Dictionary<int, CESType_UserAddProp> props = new Dictionary<int, CESType_UserAddProp>();
+        try
+        {
+            foreach (string s in IdList(uIds).Split(','))
+            {
+                int id = int.Parse(s);
+                if (id > 0 && !props.ContainsKey(id)) props.Add(id, GetAddProp(id, settings));
+            }
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+        }
+        return props;
+    }
+
+    /// <summary>The registrations (ES_UserRegInfo) in state state, with the department chosen for each; limited to the departments deptIds (and below) when they are given.</summary>
+    public IESRecordset GetRs_reg(CESEnum_UserRegState state, string deptIds)
+    {
+        string sql = "select r.UserId, r.UserName, r.UserLogin, r.DeptName, u.DeptId, r.MobilePhone, r.Email, r.Company, r.Address, r.Telephone,"
+            + " r.UserDesc, r.RegTime, r.RegState, r.Approver, r.DealTime, r.NoPassReason, r.IsOuter"
+            + " from ES_UserRegInfo r left join ES_User u on u.UserId = r.UserId where r.RegState = ?";
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "RegState", (int)state);
+        if (!string.IsNullOrEmpty(deptIds))
+        {
+            sql += " and u.DeptId in (select s.DeptId from ES_Dept s, ES_Dept p where p.DeptId in (" + IdList(deptIds)
+                + ") and (s.DeptId = p.DeptId or s.Path like p.Path || '%'))";
+        }
+        IESRecordset rs = m_oDba.ExecQuery(sql + " order by r.RegTime", ps);
+        if (rs == null) SetErr(m_oDba.errDescription);
+        return rs;
+    }
+
+    /// <summary>
+    /// Passes (in department deptId, 0 keeps it, with the roles roleIds) or rejects (with reason) the registrations of the
+    /// users userIds: the registration and the account take the state, the approver and the time.
+    /// </summary>
+    public bool RegAudit(string userIds, bool passed, int deptId, string roleIds, string reason, int global)
+    {
+        bool bt = false;
+        try
+        {
+            BeginTrans(ref bt);
+            CESEnum_UserRegState state = passed ? CESEnum_UserRegState.passed : CESEnum_UserRegState.rejected;
+            foreach (string s in IdList(userIds).Split(','))
+            {
+                int id = int.Parse(s);
+                cESParams ps = new cESParams();
+                ps.SetInt(0, "RegState", (int)state);
+                ps.SetText(1, "Approver", m_oConnState.loginInfo.userName ?? "");
+                ps.SetText(2, "NoPassReason", reason ?? "");
+                ps.SetInt(3, "UserId", id);
+                string sql = "update ES_UserRegInfo set RegState = ?, Approver = ?, DealTime = localtimestamp, NoPassReason = ? where UserId = ?";
+                if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+                sql = "update ES_User set RegState = ?, DeptId = case when ? = 0 then DeptId else ? end where UserId = ?";
+                ps = new cESParams();
+                ps.SetInt(0, "RegState", (int)state);
+                ps.SetInt(1, "DeptId", deptId);
+                ps.SetInt(2, "DeptId2", deptId);
+                ps.SetInt(3, "UserId", id);
+                if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+                foreach (string r in string.IsNullOrEmpty(roleIds) ? new string[0] : IdList(roleIds).Split(','))
+                {
+                    ps = new cESParams();
+                    ps.SetInt(0, "UserId", id);
+                    ps.SetInt(1, "RoleId", int.Parse(r));
+                    sql = "insert into ES_UserRole (UserId, RoleId, DeptScope) select ?, ?, 0";
+                    if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
+                }
+            }
+            return CommitTrans(ref bt);
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            RollbackTrans(ref bt);
+            return false;
+        }
+        finally
+        {
+            EndTrans(bt);
+        }
+    }
+
+    /// <summary>Moves the rejected registrations of the users userIds into the recycle bin (ES_UserRegInfoHis) and deletes their accounts.</summary>
+    public bool DelAuditNoPass(string userIds)
+    {
+        return MoveRegInfo(userIds, "ES_UserRegInfo", "ES_UserRegInfoHis", (int)CESEnum_UserRegState.rejected, true);
+    }
+
+    /// <summary>Takes the registrations of the users userIds back from the recycle bin: they wait for an audit again, with their accounts.</summary>
+    public bool RollbackRegUser(string userIds, int global)
+    {
+        return MoveRegInfo(userIds, "ES_UserRegInfoHis", "ES_UserRegInfo", (int)CESEnum_UserRegState.waiting, false);
+    }
+
+    private const string RegInfoCols = "UserId, IsOuter, RegTime, UserName, UserLogin, UserPwd, PwdType, P2, DeptName, MobilePhone, Email, Company, Address, Zipcode, Telephone, UserDesc, RegState, Approver, DealTime, NoPassReason";
+
+    /// <summary>Moves registrations between ES_UserRegInfo and its recycle bin; the account is deleted with it, or added again in state.</summary>
+    private bool MoveRegInfo(string userIds, string from, string to, int state, bool delete)
+    {
+        bool bt = false;
+        try
+        {
+            BeginTrans(ref bt);
+            string ids = IdList(userIds);
+            string sql = "delete from " + to + " where UserId in (" + ids + ")";
+            if (!m_oDba.ExecSql(ref sql, new cESParams())) ThrowError(m_oDba.errDescription);
+            sql = "insert into " + to + " (" + RegInfoCols + ") select " + RegInfoCols.Replace("RegState", state.ToString()) + " from " + from
+                + " where UserId in (" + ids + ")" + (delete ? " and RegState = " + state : "");
+            if (!m_oDba.ExecSql(ref sql, new cESParams())) ThrowError(m_oDba.errDescription);
+            sql = delete
+                ? "delete from ES_User where UserId in (select UserId from " + to + " where UserId in (" + ids + "))"
+                : "insert into ES_User (UserId, UserName, DispName, UserLogin, UserPwd, PwdType, P2, MobilePhone, Email, IsOuter, RegState, AccState, DeptId)"
+                  + " select UserId, UserName, UserName, UserLogin, UserPwd, PwdType, P2, MobilePhone, Email, IsOuter, " + state + ", 0,"
+                  + " (select DeptId from ES_Dept where DeptNo = case when coalesce(IsOuter, 0) = 1 then '_out' else '_root' end)"
+                  + " from " + from + " r where UserId in (" + ids + ") and not exists (select 1 from ES_User x where x.UserId = r.UserId)";
+            if (!m_oDba.ExecSql(ref sql, new cESParams())) ThrowError(m_oDba.errDescription);
+            sql = "delete from " + from + " where UserId in (select UserId from " + to + " where UserId in (" + ids + "))";
+            if (!m_oDba.ExecSql(ref sql, new cESParams())) ThrowError(m_oDba.errDescription);
+            return CommitTrans(ref bt);
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            RollbackTrans(ref bt);
+            return false;
+        }
+        finally
+        {
+            EndTrans(bt);
+        }
     }
 }

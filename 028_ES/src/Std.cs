@@ -25,6 +25,8 @@ public class StdBase : BOItem
     public string Name_0 { get; internal set; }
 
     public CESEnum_StdType StdType { get; set; }
+    /// <summary>The base type of the values it gives (a dropdown's are text).</summary>
+    public CESEnum_BaseType BaseType { get; set; } = CESEnum_BaseType.esBaseTypeString;
 
     public int ClassId { get; set; }
 

@@ -31,6 +31,12 @@ public class ServerIni: IniHelper
     public int imTargetEnable;
     public int imRemainingAction;
 
+    /// <summary>A database password as the file keeps it (dbPwd, encrypted).</summary>
+    public string EncryPwd(string pwd)
+    {
+        return ES_Pub_Functions.DBHelper.EncryptDbPwd_(pwd);
+    }
+
     /// <summary>
     /// The file is found through _GetIniFile and an exception is thrown if none is found. Reading
     /// can also write password fields back to the file.

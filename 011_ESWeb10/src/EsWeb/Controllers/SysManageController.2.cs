@@ -54,7 +54,7 @@ namespace EsWeb.Controllers
             ESAddPropSettingRepo settingRepo = new ESAddPropSettingRepo();
             settingRepo.ConnectToAuth();
             int totalCount = 0;
-            var allLst = settingRepo.GetAll(ref totalCount);
+            var allLst = settingRepo.GetAll(ref totalCount, false);
             if (allLst == null)
             {
                 this.EchoError(settingRepo);
@@ -181,7 +181,7 @@ namespace EsWeb.Controllers
                 
 
                 //获取全域属性扩展项列表
-                lst = settingRepo.GetAll(ref totalCount);
+                lst = settingRepo.GetAll(ref totalCount, false);
 
                 //检查部门附加属性是否满足属性扩展项设置的要求
                 foreach (var k in props.Keys)
@@ -480,7 +480,7 @@ namespace EsWeb.Controllers
 
 
             //获取全域属性扩展项列表
-            var settings = settingRepo.GetAll(ref totalCount);
+            var settings = settingRepo.GetAll(ref totalCount, false);
             if (settings == null)
             {
                 this.EchoError(settingRepo);
@@ -561,7 +561,7 @@ namespace EsWeb.Controllers
 
 
             //获取全域属性扩展项列表
-            var settings = settingRepo.GetAll(ref totalCount);
+            var settings = settingRepo.GetAll(ref totalCount, false);
             if (settings == null)
             {
                 this.EchoError(settingRepo);

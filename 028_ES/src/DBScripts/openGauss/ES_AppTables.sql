@@ -627,25 +627,6 @@ create table if not exists ES_DelStep (
     primary key (TaskId, StepNo)
 )
 ;
-create table if not exists ES_Dept (
-    DeptNo varchar,
-    DeptName varchar(50),
-    FullName varchar,
-    DeptId int,
-    DispName varchar,
-    Path varchar,
-    SuperId int,
-    IsOrg int,
-    IsOuter int,
-    OrdNum int,
-    LinkId int,
-    SN varchar(50),
-    Icon varchar(200),
-    Mobile varchar(50),
-    Loc varchar(200),
-    primary key (DeptId)
-)
-;
 create table if not exists ES_DeptAddPropSetting (
     FldId int,
     DefaultVal varchar(200),
@@ -4050,16 +4031,6 @@ from ES_Rtfs a
 join ES_Rtfs b on b.fldid = a.fldid and b.rtid <> a.rtid
 left join ES_Tmp t on t.rtid = b.rtid
 left join ES_DataField f on f.fldid = a.fldid
-;
--- ESUserRepo.Save puts a new user under the department numbered _root (_out for outer staff); department ids
--- continue from 2 (ES_SysId 2, SysIdDeptId).
-insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 1, '_root', '_root', '_root', '1.', 0, 0, 1
-where not exists (select 1 from ES_Dept where DeptNo = '_root')
-;
-insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 2, '_out', '_out', '_out', '2.', 0, 1, 2
-where not exists (select 1 from ES_Dept where DeptNo = '_out')
-;
-insert into ES_SysId (idName, maxId) select 2, 2 where not exists (select 1 from ES_SysId where idName = 2)
 ;
 alter table ES_WorkFlow add column if not exists ShowAll int
 ;

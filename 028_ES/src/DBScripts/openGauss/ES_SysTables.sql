@@ -49,6 +49,13 @@ create table if not exists ES_BKPlan (
     primary key (TaskId)
 )
 ;
+-- The global departments given to each application (SysManage's applications page).
+create table if not exists ES_DeptApp (
+    DeptId int,
+    AppId int,
+    primary key (DeptId, AppId)
+)
+;
 create table if not exists ES_DingApp (
     Id int,
     AppId int,

@@ -50,7 +50,7 @@ namespace EsWeb.Models
     {
         public string Name { get; set; }
         public string Ip { get; set; }
-        public int Port { get; set; }
+        public string Port { get; set; }
         public string WinUser { get; set; }
         public string Pwd { get; set; }
         public string Path { get; set; }

@@ -368,6 +368,12 @@ namespace EsWeb.Models
             return string.IsNullOrEmpty(json) ? null : JToken.Parse(json);
         }
 
+        /// <summary>An object (a schedule …) as JSON.</summary>
+        public static object ToJsonObj(object obj)
+        {
+            return obj == null ? null : JToken.FromObject(obj);
+        }
+
         /// <summary>json with the named sections (dotted paths) taken from other.</summary>
         public static string MergeJson(string json, string other, params string[] sections)
         {
@@ -394,6 +400,7 @@ namespace EsWeb.Models
             var p = obj?.GetType().GetProperty(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
             if (p != null) return p.GetValue(obj);
             var f = obj?.GetType().GetField(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+            if (f == null && obj is ImportDept d && d.Props.TryGetValue(name, out var t)) return t.ToString();
             return f?.GetValue(obj);
         }
 
