@@ -41,7 +41,7 @@ namespace EsWeb.Models
         ESMbTables20 m_oMbTables20;
         public ESMbTables20 MbTables20 { get { return m_oMbTables20; } }
 
-        ResourceManager Rm { get { return Resources.res.ResourceManager; } }
+        static ResourceManager Rm { get { return Resources.res.ResourceManager; } }
 
         public CESError err()
         {
@@ -744,7 +744,7 @@ namespace EsWeb.Models
         }
 
         //生成同步检索的条件
-        CESType_DataFilterCond ToGrpCond(string text, ESStdList std)
+        internal static CESType_DataFilterCond ToGrpCond(string text, ESStdList std)
         {
             string sTreeRootName = Util.GetString(Rm, "R80010", "全部");
             // Empty text or the root itself means no group filter, so null is returned.
