@@ -77,6 +77,7 @@ public class ESHomeRepo : BOSet
         AddFldInMain("UseNfs",(CLDBCommon.ESDataTypes)2,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false,CESEnum_SysId.none,false,"","",0,false,true,"",false,false,false);
         AddFldInMain("SaveFileInNfs",(CLDBCommon.ESDataTypes)2,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false,CESEnum_SysId.none,false,"","",0,false,true,"",false,false,false);
         AddFldInMain("NfsMenuEnable",(CLDBCommon.ESDataTypes)2,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false,CESEnum_SysId.none,false,"","",0,false,true,"",false,false,false);
+        AddFldInMain("NfsFixedLeastFreeSpace",CLDBCommon.ESDataTypes.edtNumber,"","");
         AddFldInMain("SmsVerify",(CLDBCommon.ESDataTypes)2,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false,CESEnum_SysId.none,false,"","",0,false,true,"",false,false,false);
         AddFldInMain("SmsValidPeriod",(CLDBCommon.ESDataTypes)2,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false,CESEnum_SysId.none,false,"","",0,false,true,"",false,false,false);
         AddFldInMain("EmailVerify",(CLDBCommon.ESDataTypes)2,GetDisplayName(Enum_DispName.ES_HomeInfo_Id),"",0,false,CESEnum_SysId.none,false,"","",0,false,true,"",false,false,false);
@@ -216,6 +217,7 @@ public class ESHomeRepo : BOSet
         tmpBO.NFSEnable = MainTable.GetFldValue<int>("UseNfs", nRec, false) == 1;
         tmpBO.SaveFileInNFS = MainTable.GetFldValue<int>("SaveFileInNfs", nRec, false) == 1;
         tmpBO.NFSMenuEnable = MainTable.GetFldValue<int>("NfsMenuEnable", nRec, false) == 1;
+        tmpBO.NFSFixedLeastFreeSpace = MainTable.GetFldValue<long>("NfsFixedLeastFreeSpace", nRec, false);
         tmpBO.SmsVerify = MainTable.GetFldValue<int>("SmsVerify", nRec, false) == 1;
         tmpBO.SmsValidPeriod = MainTable.GetFldValue<int>("SmsValidPeriod", nRec, false);
         tmpBO.EmailVerify = MainTable.GetFldValue<int>("EmailVerify", nRec, false) == 1;

@@ -1350,22 +1350,6 @@ public partial class ESUserRepo : BOSet
         return m_oDba.ExecQuery(sql, new cESParams());
     }
 
-    /// <summary>The designers (users with the designer's or the administrators' role), null on an error.</summary>
-    public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
-    {
-        IESRecordset rs = m_oDba.ExecQuery("select UserId from ES_v_UserSysRole where IsDesigner = 1 or IsAdmin = 1"
-            + " union select UserId from ES_v_UserRole where RoleName = 'Administrators'", new cESParams());
-        if (rs == null)
-        {
-            SetErr(m_oDba.errDescription);
-            return null;
-        }
-        List<string> ids = new List<string>();
-        for (; !rs.eof; rs.MoveNext()) ids.Add(rs.get_fieldsInt(0, 0).ToString());
-        rs.Dispose();
-        return GetList("", 0, -1, "", false, string.Join(",", ids));
-    }
-
     /// <summary>
     /// One page (pageIndex from 0, all when pageSize is 0) of the users of department deptId (0: all) and its
     /// sub-departments whose name, login, phone or mail is like search, sorted by sort (order 1 ascending); count gets

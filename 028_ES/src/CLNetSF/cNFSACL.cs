@@ -99,6 +99,11 @@ namespace CLNetSF
         /// </summary>
         public string DeptNames = "";
 
+        /// <summary>The kind of the entry's holder ("ESUser" or "ESRole"), its name and id.</summary>
+        public string ClassName { get { return UserId != 0 ? "ESUser" : "ESRole"; } }
+        public string ObjectName { get { return UserId != 0 ? UserName : RoleName; } }
+        public int Id { get { return UserId != 0 ? UserId : RoleId; } }
+
     }
 
     /// <summary>
@@ -135,6 +140,10 @@ namespace CLNetSF
     /// 文件夹访问控制, 所有的AC存成List,从节点-》根节点的AC组
     /// </summary>
     public class cNFSFolderAcl : System.Collections.Generic.List<cNFSFolderAci> {
+        /// <summary>The entries; their number; 1 when the folder has rights of its own (entries), else 0.</summary>
+        public cNFSFolderAcl Aci { get { return this; } }
+        public int AciCount { get { return Count; } }
+        public int JoinMode { get { return Count > 0 ? 1 : 0; } }
     }
 }
 namespace CLNetSF

@@ -542,5 +542,11 @@ namespace CLDBCommon
         public DateTime authTokenExpire; //消息通信令牌失效时间
 
         public int userLinkId; //人事登陆关联
+
+        /// <summary>The user's department and name as the file server's rights name them; the name of the department
+        /// in charge (set by no login here).</summary>
+        public string deptName;
+        public string chargeUserName;
+        public string chargeDeptName;
     }
 }

@@ -262,7 +262,7 @@ namespace EsWeb.Controllers
                 if (acl.Count > 0 && acl.Exists(o => o.ClassName == "ESDept" && (o.ObjectName == user.DeptName)))
                 {
                     var users = es_user.GetList("", 0, -1, deptId.ToString());
-                    userIds.AddRange(from q in acl where q.ClassName == "ESUser" && (users.Any(o => o.UserId == q.ObjectName)) select q.Id);
+                    userIds.AddRange(from q in acl where q.ClassName == "ESUser" && (users.Any(o => o.Id == q.Id)) select q.Id);
                 }
                 var es_dept = new ESDeptRepo();
                 es_dept.Connect(st);

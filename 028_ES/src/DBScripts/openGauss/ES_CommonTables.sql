@@ -86,6 +86,7 @@ create table if not exists ES_HomeInfo (
     UseNfs int,
     SaveFileInNfs int,
     NfsMenuEnable int,
+    NfsFixedLeastFreeSpace bigint,
     SmsVerify int,
     SmsValidPeriod int,
     EmailVerify int,

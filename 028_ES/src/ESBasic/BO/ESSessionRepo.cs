@@ -286,6 +286,8 @@ namespace ESBasic.BO{
             loginInfo.isDeptNfsAdmin = u.IsDeptNfsAdmin;
             loginInfo.isAIUser = u.IsAIUser;
             loginInfo.chargeDeptId = u.ChargeDeptIds;
+            loginInfo.deptName = u.DeptName;
+            loginInfo.chargeUserName = u.Name;
             loginInfo.userLinkId = u.LinkId;
             loginInfo.loginOk = true;
             return loginInfo;
