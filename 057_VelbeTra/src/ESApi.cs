@@ -180,6 +180,9 @@ public class ESHome : BOItem
 
     public bool NFSMenuEnable;
 
+    /// <summary>The free space (bytes) the file server keeps on its disks.</summary>
+    public long NFSFixedLeastFreeSpace;
+
     public bool SaveFileInNFS;
 
     public bool DomainUser;
@@ -358,5 +361,65 @@ public class ESHome : BOItem
         if (string.IsNullOrEmpty(BIUrl)) return "";
         Newtonsoft.Json.Linq.JArray a = Newtonsoft.Json.Linq.JArray.Parse(BIUrl);
         return a.Count == 0 ? "" : (string)a[0]["BIUrl"];
+    }
+    /// <summary>
+    /// The directory's entries (LDHost:LDPort under LDBaseDN, bound as LDBindDN) that match filter, else LDFilter, else
+    /// every person, as XML: under the root an element per entry with its DN and its attributes (the first value each,
+    /// names in lower case); "" with ldapErrMessage set on an error.
+    /// </summary>
+    public string GetUsersFromLDSNew(ref string ldapErrMessage, string filter = null)
+    {
+        return SearchLdap(ref ldapErrMessage, filter, false);
+    }
+
+    /// <summary>As GetUsersFromLDSNew, bound anonymously (for a directory that lets anyone read it); ldapErrMessage is "1" when no directory is set.</summary>
+    public string GetUsersFromLDSNew2(ref string ldapErrMessage, string filter = null)
+    {
+        if (string.IsNullOrEmpty(LDHost))
+        {
+            ldapErrMessage = "1";
+            return "";
+        }
+        return SearchLdap(ref ldapErrMessage, filter, true);
+    }
+
+    private string SearchLdap(ref string ldapErrMessage, string filter, bool anonymous)
+    {
+        ldapErrMessage = "";
+        Novell.Directory.Ldap.LdapConnection conn = new Novell.Directory.Ldap.LdapConnection();
+        try
+        {
+            conn.Connect(LDHost, LDPort == 0 ? 389 : LDPort);
+            conn.Bind(Novell.Directory.Ldap.LdapConnection.Ldap_V3, anonymous ? null : LDBindDN, anonymous ? null : LDPasswd);
+            if (string.IsNullOrEmpty(filter)) filter = string.IsNullOrEmpty(LDFilter) ? "(objectClass=person)" : LDFilter;
+            Novell.Directory.Ldap.LdapSearchResults results = conn.Search(LDBaseDN, Novell.Directory.Ldap.LdapConnection.SCOPE_SUB, filter, null, false);
+            System.Xml.XmlDocument xd = new System.Xml.XmlDocument();
+            System.Xml.XmlElement root = (System.Xml.XmlElement)xd.AppendChild(xd.CreateElement("users"));
+            while (results.hasMore())
+            {
+                Novell.Directory.Ldap.LdapEntry entry = results.next();
+                System.Xml.XmlElement user = (System.Xml.XmlElement)root.AppendChild(xd.CreateElement("user"));
+                user.SetAttribute("DN", entry.DN);
+                foreach (Novell.Directory.Ldap.LdapAttribute a in entry.getAttributeSet())
+                {
+                    user.SetAttribute(a.Name.ToLowerInvariant(), a.StringValue);
+                }
+            }
+            return root.HasChildNodes ? xd.OuterXml : "";
+        }
+        catch (Novell.Directory.Ldap.LdapException e)
+        {
+            ldapErrMessage = e.ResultCode + ": " + e.Message;
+            return "";
+        }
+        catch (Exception e)
+        {
+            ldapErrMessage = e.Message;
+            return "";
+        }
+        finally
+        {
+            if (conn.Connected) conn.Disconnect();
+        }
     }
 }
