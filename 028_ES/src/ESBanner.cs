@@ -39,6 +39,8 @@ public class cESBanner : BOItem {
     public string BannerNo = "";
     public int OrdNo = 0;
     public int Ord { get { return OrdNo; } set { OrdNo = value; } }
+    /// <summary>The banner's picture (its object's logo file).</summary>
+    public string Url { get { return BaseObj.LogoPath; } }
     public bool ShowLeftTree = false;
     public bool AutoExpand = false;
     public bool HideFolder = false;
