@@ -217,7 +217,7 @@ public class ESHomeRepo : BOSet
         tmpBO.NFSEnable = MainTable.GetFldValue<int>("UseNfs", nRec, false) == 1;
         tmpBO.SaveFileInNFS = MainTable.GetFldValue<int>("SaveFileInNfs", nRec, false) == 1;
         tmpBO.NFSMenuEnable = MainTable.GetFldValue<int>("NfsMenuEnable", nRec, false) == 1;
-        tmpBO.NFSFixedLeastFreeSpace = MainTable.GetFldValue<long>("NfsFixedLeastFreeSpace", nRec, false);
+        tmpBO.NFSFixedLeastFreeSpace = MainTable.GetFldValue<int>("NfsFixedLeastFreeSpace", nRec, false);
         tmpBO.SmsVerify = MainTable.GetFldValue<int>("SmsVerify", nRec, false) == 1;
         tmpBO.SmsValidPeriod = MainTable.GetFldValue<int>("SmsValidPeriod", nRec, false);
         tmpBO.EmailVerify = MainTable.GetFldValue<int>("EmailVerify", nRec, false) == 1;

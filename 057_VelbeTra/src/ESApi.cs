@@ -180,7 +180,7 @@ public class ESHome : BOItem
 
     public bool NFSMenuEnable;
 
-    /// <summary>The free space (bytes) the file server keeps on its disks.</summary>
+    /// <summary>The free space the file server keeps on its disks.</summary>
     public long NFSFixedLeastFreeSpace;
 
     public bool SaveFileInNFS;

@@ -86,7 +86,7 @@ create table if not exists ES_HomeInfo (
     UseNfs int,
     SaveFileInNfs int,
     NfsMenuEnable int,
-    NfsFixedLeastFreeSpace bigint,
+    NfsFixedLeastFreeSpace int,
     SmsVerify int,
     SmsValidPeriod int,
     EmailVerify int,

@@ -33,8 +33,8 @@ create table if not exists ES_Application (
     multiPwd int,
     maxUn int,
     Icon bytea,
-    IsPhone int default 0,
-    NotAllowDel int default 0,
+    IsPhone int,
+    NotAllowDel int,
     primary key (AppId)
 )
 ;
