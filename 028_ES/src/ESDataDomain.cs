@@ -45,6 +45,36 @@ public class ESDataDomain : BOItem
     public bool AutoCompress { get; set; }/*AutoCompress*/
 
     /// <summary>
+    /// Whether the field name is one of the domain's match words (MatchPattern, a comma list), ignoring case.
+    /// </summary>
+    public static bool IsFitKeyType(ESDataDomain dd, string fldName)
+    {
+        return MatchWords(dd).Any(w => string.Equals(w, fldName.Trim(), System.StringComparison.OrdinalIgnoreCase));
+    }
+
+    /// <summary>
+    /// Whether one of the domain's match words appears anywhere in the field name, ignoring case (the designer's
+    /// default typing of a new field).
+    /// </summary>
+    public static bool IsFitType(ESDataDomain dd, string fldName)
+    {
+        return MatchWords(dd).Any(w => fldName.IndexOf(w, System.StringComparison.OrdinalIgnoreCase) >= 0);
+    }
+
+    /// <summary>
+    /// The first domain whose match words fit the field name (a whole word before a part), or null.
+    /// </summary>
+    public static ESDataDomain GetTypeIndex(ESDataDomains dds, string fldName)
+    {
+        return dds.FirstOrDefault(d => IsFitKeyType(d, fldName)) ?? dds.FirstOrDefault(d => IsFitType(d, fldName));
+    }
+
+    private static string[] MatchWords(ESDataDomain dd)
+    {
+        return (dd.MatchPattern ?? "").Split(new[] { ',' }, System.StringSplitOptions.RemoveEmptyEntries);
+    }
+
+    /// <summary>
     /// By default a new data type is a numeric int that other users can design and that is not
     /// predefined.
     /// </summary>

@@ -2303,7 +2303,7 @@ public class ESRtTableRepo : BOSet
         filter.CreatedOnly = createdOnly;
 		return GetAll(filter,true,false,getAttchFlds);
 	}
-	public ESRtTables GetAllForDesigner(int designerId,bool qry=false,bool rewrite=false)
+	public ESRtTables GetAllForDesigner(int designerId,bool qry=false,bool rewrite=false,bool map=false)
 	{
 		ESRtTables x = new ESRtTables();
 		ClearValuesAndFilter();
@@ -2318,6 +2318,10 @@ public class ESRtTableRepo : BOSet
 			if (rewrite)
 			{
 				designerTb.SetFilter("ReWrite", 1);
+			}
+			if (map)
+			{
+				designerTb.SetFilter("Map", 1);
 			}
    
             if (!GetList(false))

@@ -52,7 +52,7 @@ namespace EsWeb.Controllers
             if (tmpWord == null) { EchoError(repo); }
             bool isCheckPrivilege = (string.IsNullOrEmpty(rtId) ? 1 : 0) == 1;
             //管理员直接或拥有直接管理权限或拥有设计权限的设计人员，允许修改
-            if (tmpWord.DesignAcl.Exists(m => m.EmpGroupDetailId == 0 || m.EmpGroupDetailId == -10))
+            if (tmpWord.DesignAcl.Exists(m => m.DesignerId == UserId))
             {
                 isCheckPrivilege = true;
             }
@@ -68,13 +68,11 @@ namespace EsWeb.Controllers
             //显示类别
             var acls = tmpWord.Acl.Select(m => new
             {
-                empGroupDetailId = m.EmpGroupDetailId,
-                detailType = ((dynamic)m.Detail).Type,
-                name = ((dynamic)m.Detail).Name,
-                operListType = m.OperListType,
-                operList = m.OperList,
-                isInList = m.IsInList,
-                isUse = m.IsUse
+                empGroupDetailId = m.Id,
+                detailType = m.AuthBy,
+                name = m.Name,
+                operListType = m.DeptScope,
+                operList = m.DeptIds
             });
 
             //管理员模板只能看信息
@@ -107,7 +105,7 @@ namespace EsWeb.Controllers
             foreach (ESDBTableWord tbl in dBTables)
             {
                 int fldIdx = 0;
-                ESRtTableWord rtTable = rtTables.FirstOrDefault(m => m.TableId == tbl.Id);
+                ESRtTableWord rtTable = rtTables.FirstOrDefault(m => m.DtId == tbl.Id);
                 WordTmpTblModel table = new WordTmpTblModel();
                 table.Id = tbl.Id;
                 table.Name = tbl.Name;
@@ -118,7 +116,7 @@ namespace EsWeb.Controllers
 
                 foreach (ESDBFieldWord fld in tbl.Fields)
                 {
-                    ESRtFieldWord rtFld = rtTable.Fields.FirstOrDefault(m => m.FieldId == fld.Id);
+                    ESRtFieldWord rtFld = rtTable.Fields.FirstOrDefault(m => m.BaseFldId == fld.Id);
                     var format = ESDataDomain.GetTypeIndex(dd, fld.Name);
                     WordTmpFldModel field = new WordTmpFldModel();
                     field.Id = fld.Id;
@@ -152,7 +150,7 @@ namespace EsWeb.Controllers
             var ruleQrys = GetRuleQryAll(rtId).Select(m => new { id = m.RuleId, rttIdDest = m.FillManner.RttIdDest, desc = m.RuleDesc, name = m.RuleName, op = m.Op, remark = m.RuleRemark });
 
             var exists = tmpWord.DesignerIds.Split(new string[] { "," }, StringSplitOptions.RemoveEmptyEntries);
-            var designers = _GetAllDesigners().Select(m => new { id = m.UserId, name = m.Name, canEdit = false, hasEdit = exists.Contains(m.UserId.ToString()) });
+            var designers = _GetAllDesigners().Select(m => new { id = m.Id, name = m.Name, canEdit = false, hasEdit = exists.Contains(m.Id.ToString()) });
 
             var namingRule = new
             {
@@ -263,13 +261,13 @@ namespace EsWeb.Controllers
             };
             var tbls = GetESRtTablesWord(rtId).Select(m => new
             {
-                tblName = m.Name, tblId = m.TableId, flds = m.Fields.Select(f => new
+                tblName = m.Name, tblId = m.DtId, flds = m.Fields.Select(f => new
                 {
                     fldName = f.Name,
                     baseType = f.BaseType,
-                    fldId = f.FieldId,
-                    idFld = f.IdFld,
-                    mandatory = f.Mandatory,
+                    fldId = f.BaseFldId,
+                    idFld = f.IsPk,
+                    mandatory = m.Required,
                     ordType = f.OrdType
                 })
             });
@@ -398,6 +396,11 @@ namespace EsWeb.Controllers
             if (rtTmpls == null) { EchoError(repo); }
             return rtTmpls;
         }
+
+        //名称中不能含有的字符
+        private const string cstInValidChar = "%^&*()+\\=-:'<>?;[]{}/.,\"";
+        //保留字，每项为以 / 分隔的一组词
+        private static readonly string[] g_arrPreservedWord = Enumerable.Repeat("", 26).ToArray();
 
         //是否是预设字符
         private bool Valid_NameIsPw(string objName)

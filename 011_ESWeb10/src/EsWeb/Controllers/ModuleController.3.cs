@@ -15,7 +15,7 @@ namespace EsWeb.Controllers
         {
             var re = new ESDBTableWordRepo();
             re.Connect(st);
-            var tabs = String.IsNullOrEmpty(rtId) ? new ESDBTablesWord() : re.GetAll(new CLDBCommon.CESType_FilterTable() {rtId = rtId});
+            var tabs = String.IsNullOrEmpty(rtId) ? new ESDBTablesWord() : re.GetAll(new CESType_FilterTable() {rtId = rtId});
             if (tabs == null)
             {
                 EchoError(re);
@@ -46,7 +46,7 @@ namespace EsWeb.Controllers
                     {
                         fld = new ESDBFieldWord() {Name = f.Name};
                     }
-                    var domain = ds.FirstOrDefault(d => d.Name == f.DataType) ?? ds[0];
+                    var domain = ds.FirstOrDefault(d => d.Id == f.Type) ?? ds[0];
                     fld.RealName = fld.Name;
                     fld.DataType = domain.Name;
                     fld.BaseType = domain.BaseType;
@@ -180,7 +180,7 @@ namespace EsWeb.Controllers
                     EchoError(tabRepo);
                 }
             }
-            var rtfilter = new CLDBCommon.CESType_FilterRtTable() {RtId = rtId};
+            var rtfilter = new CESType_FilterRtTable() {RtId = rtId};
             var xtabRepo = new ESRtTableWordRepo();
             xtabRepo.Connect(st);
             var xtabs = xtabRepo.GetAll(rtfilter);
@@ -288,8 +288,8 @@ namespace EsWeb.Controllers
                 tmp.MergeCol = c;
                 tmp.FileFormat = (CESEnum_fileFormatWord)(word ? 0 : 1) | (CESEnum_fileFormatWord)(pdf ? 0 : 2);
                 tmp.CustomSubTmp = customSubTmp;
-                tmp.SubTmpFileNameFmt = named.Trim();
-                tmp.MergeFileNameFmt = renamed.Trim();
+                tmp.NamingRule.CreateNamingRuleSpec = named.Trim();
+                tmp.NamingRule.ReCreateNamingRuleSpec = renamed.Trim();
                 tmp.LogoPath = logoPath;
             }, true);
         }
@@ -299,9 +299,25 @@ namespace EsWeb.Controllers
         {
             return _SaveWordTmp(rtId, tmp =>
             {
-                tmp.AuthProp.DesignerUserIds = string.Join(",", auths.Where(a=>a.AuthType==1).Select(a => a.userId));
-                tmp.AuthProp.ExportPrintDatasetUserIds = string.Join(",", auths.Where(a => a.AuthType == 2).Select(a => a.userId));
-                tmp.AuthProp.DatasyncGetDatasetUserIds = string.Join(",", auths.Where(a => a.AuthType == 3).Select(a => a.userId));
+                tmp.Acl.Clear();
+                foreach (var a in auths)
+                {
+                    bool byUser = a.AuthBy == (int)CESEnum_AuthBy.AebyUser;
+                    tmp.Acl.Add(new cBOAci
+                    {
+                        AuthBy = a.AuthBy,
+                        RoleId = byUser ? 0 : a.Id,
+                        RoleName = byUser ? "" : a.Name,
+                        UserId = byUser ? a.Id : 0,
+                        UserName = byUser ? a.Name : "",
+                        DeptScope = string.IsNullOrEmpty(a.DeptIds) ? 0 : 1,
+                        DeptIds = a.DeptIds ?? "",
+                        DeptNames = a.DeptNames ?? "",
+                        R = true,
+                        CreateWord = a.CreateWord,
+                        D = a.D
+                    });
+                }
             });
         }
 
@@ -316,7 +332,7 @@ namespace EsWeb.Controllers
             return _SaveWordTmp(rtId, tmp =>
 
             {
-                tmp.DesignerUserIds = string.Join(",", designers);
+                tmp.DesignerIds = string.Join(",", designers);
             });
         }
 
@@ -325,24 +341,30 @@ namespace EsWeb.Controllers
             return _SaveWordTmp(rtId, tmp =>
             {
                 tmp.Params.Clear();
-                tmp.Params.AddRange(ps.Select(p =>
+                int no = 0;
+                foreach (var p in ps)
                 {
-                    var model = new JsonModel<WordTmpParamModel>(p, p.GetType());
-                    var tmpp = new ESWordTmpParam()
+                    var tmpp = new ESWordParam()
                     {
+                        ParamId = p.Id,
                         RtId = rtId,
-                        Type = p.Type,
-                        Name = p.Name,
-                        Content = JsonConvert.SerializeObject(model)
+                        ParamType = p.Type,
+                        ParamName = p.Name,
+                        ParamDesc = p.Desc,
+                        ParamNo = ++no,
+                        StdId = p.StdId,
+                        StdName = p.StdName,
+                        MultiLine = p.Multi,
+                        ListFill = p.ListFill ?? ""
                     };
-                    return tmpp;
-                }));
+                    tmp.Params.Add(tmpp.ParamName, tmpp, 0);
+                }
             });
         }
 
         public ApiResult DeleteWordTmp(string rtId, string rtName, string pwd)
         {
-            if (!CheckOpPwd(pwd, s => s.CanDeleteTmp == true))
+            if (!CheckOpPwd(pwd, s => s.DelTmpNeedPwd == true))
             {
                 return Api(-1, Util.GetString(mRm, "R84325", "密码不正确。"));
             }
@@ -441,12 +463,11 @@ namespace EsWeb.Controllers
                     EchoError(re2);
                 }
                 var ids = one.AllowObjIds.Split(',');
-                fmss = list2.Where(l => ids.Contains(l.Id.ToString()))
+                fmss = list2.Where(l => ids.Contains(l.ObjId.ToString()))
                     .Select(f => new
                     {
-                        f.Id,
+                        Id = f.ObjId,
                         f.Name,
-                        f.FullName,
                         f.ClassFullName,
                         f.ObjType
                     });
@@ -491,7 +512,7 @@ namespace EsWeb.Controllers
 
         public ApiResult GetOpenApiRequestLog(int page, int size, string sort, CESEnum_OrdType order = CESEnum_OrdType.eOrderByNone, CesEnum_FilterDateType dateType = CesEnum_FilterDateType.CesUserDefined, string kw = "")
         {
-            var filter = new CLDBCommon.CESType_FilterWebApiRequestLog();
+            var filter = new CESType_FilterWebApiRequestLog();
             switch (dateType)
             {
                 case CesEnum_FilterDateType.CesToday:
@@ -639,7 +660,7 @@ namespace EsWeb.Controllers
                 .Contains(st.loginInfo.userId.ToString());
             var re = new ESWebApiRepo();
             re.Connect(st);
-            ESWebApis list = re.GetAll(new CLDBCommon.CESType_FilterWebApi() { DesignerId = !allCanDesign ? st.loginInfo.userId.ToString() : "0", ClassId = parent }, false);
+            ESWebApis list = re.GetAll(new CESType_FilterWebApi() { DesignerId = !allCanDesign ? st.loginInfo.userId.ToString() : "0", ClassId = parent }, false);
             if (re.ErrNumber != 0)
             {
                 EchoError(re);
@@ -648,10 +669,10 @@ namespace EsWeb.Controllers
             {
                 m.Id,
                 m.Name,
-                m.ClassFullname,
-                m.CreUname,
-                CreationDate = m.CreDateTime,
-                m.FullName,
+                m.ClassFullName,
+                m.CreUName,
+                CreationDate = m.CreTime,
+                FullName = m.Path,
                 m.ClassName
             });
             return Api(list2);

@@ -105,7 +105,7 @@ namespace EsWeb.Controllers {
 		/// <returns></returns>
 		public ApiResult DeleteQry(int id, string pwd)
 		{
-			if (!CheckOpPwd(pwd, x => string.Compare(x.pwd, pwd) == 0)) {
+			if (!CheckOpPwd(pwd, x => x.DelTmpNeedPwd)) {
 				return Api(-1, Util.GetString(mRm, "R84325", "密码不正确。"));
 			}
 
@@ -173,9 +173,9 @@ namespace EsWeb.Controllers {
 			}
 			var obj2 = new { Name = obj.Name, Id = obj.Id, QryParams = ExpParamModel.FromXml(obj.QryParams), DataSrc = obj.DataSrc, Filter = obj.Filter, RtnSyntax = obj.RtnSyntax, RtnVars = obj.RtnVars, FillManner = SmQryFillMannerModel.FromXml(obj.FillManner) };
 			var exists = ((obj as cBO).DesignerIds ?? "").Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
-			var designers = _GetAllDesigners().Select(x => new { Id = x.m_userId, Name = x.m_userName,
-					Dgn = exists.Contains(x.m_userId.ToString()),
-					WF = !exists.Contains(x.m_userId.ToString()) ? false : (obj.DesignAcl.Exists(y => y.DesignerId.Equals(x.m_userId)) ? true : false),
+			var designers = _GetAllDesigners().Select(x => new { Id = x.Id, Name = x.Name,
+					Dgn = exists.Contains(x.Id.ToString()),
+					WF = !exists.Contains(x.Id.ToString()) ? false : (obj.DesignAcl.Exists(y => y.DesignerId.Equals(x.Id)) ? true : false),
 				});
 
 			var schedule = new List<LinkCondParam>();
@@ -272,8 +272,8 @@ namespace EsWeb.Controllers {
 				obj.DesignAcl.Clear();
 				var allDesigners = _GetAllDesigners();
 				if (designers == null) { designers = new List<int>(); }
-				if (!designers.Contains(UserId) && allDesigners.Where(x => x.m_userId.Equals(UserId)).Count() > 0) { designers.Add(UserId); }
-				obj.DesignAcl.AddRange(allDesigners.Where(x => designers.Contains(x.m_userId)).Select(x => new cBODesignAci { DesignerId = x.m_userId, DesignerName = x.m_userName }));
+				if (!designers.Contains(UserId) && allDesigners.Where(x => x.Id.Equals(UserId)).Count() > 0) { designers.Add(UserId); }
+				obj.DesignAcl.AddRange(allDesigners.Where(x => designers.Contains(x.Id)).Select(x => new cBODesignAci { DesignerId = x.Id, DesignerName = x.Name }));
 			}
 
 			if (id == 0) // 新建给一个默认设计师（保存时的用户）
@@ -331,8 +331,8 @@ namespace EsWeb.Controllers {
 				obj.DesignAcl.Clear();
 				var allDesigners = _GetAllDesigners();
 				if (designers == null) { designers = new List<int>(); }
-				if (!designers.Contains(UserId) && allDesigners.Where(x => x.m_userId.Equals(UserId)).Count() > 0) { designers.Add(UserId); }
-				obj.DesignAcl.AddRange(allDesigners.Where(x => designers.Contains(x.m_userId)).Select(x => new cBODesignAci { DesignerId = x.m_userId, DesignerName = x.m_userName }));
+				if (!designers.Contains(UserId) && allDesigners.Where(x => x.Id.Equals(UserId)).Count() > 0) { designers.Add(UserId); }
+				obj.DesignAcl.AddRange(allDesigners.Where(x => designers.Contains(x.Id)).Select(x => new cBODesignAci { DesignerId = x.Id, DesignerName = x.Name }));
 			}
 
 			if (!repo.Save(ref obj))
@@ -389,7 +389,7 @@ namespace EsWeb.Controllers {
 		/// <returns></returns>
 		public ApiResult DeleteSmQry(int objId, string pwd)
 		{
-			if (!CheckOpPwd(pwd, x => string.Compare(x.pwd, pwd) == 0)) {
+			if (!CheckOpPwd(pwd, x => x.DelTmpNeedPwd)) {
 				return Api(-1, Util.GetString(mRm, "R84325", "密码不正确。"));
 			}
 
@@ -512,6 +512,107 @@ namespace EsWeb.Controllers {
 			}
 
 			return Api();
+		}
+
+		#endregion //
+
+		#region 设计器公用方法
+
+		/// <summary>
+		/// 查询提醒的描述与规格互转：描述中的字段写作 &lt;查询名.字段名&gt;，规格中写作 &lt;查询名.F字段Id&gt;（ESQryRepo 发送提醒时按此替换）
+		/// </summary>
+		protected string StdQryDesc2Spec(string desc, bool desc2Spec, cESQry qry)
+		{
+			if (string.IsNullOrEmpty(desc)) { return ""; }
+			foreach (cESQryFld f in qry.Flds)
+			{
+				string name = "<" + qry.Name + "." + (string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias) + ">";
+				string spec = "<" + qry.Name + ".F" + f.FldId + ">";
+				desc = desc2Spec ? desc.Replace(name, spec) : desc.Replace(spec, name);
+			}
+			return desc;
+		}
+
+		/// <summary>
+		/// 用户临时表菜单：按查询、改写、映射权限各列出当前设计者可用的临时表
+		/// </summary>
+		protected List<MenuItem> GetMenus(bool qry, bool rewrite, bool map)
+		{
+			var menus = new List<MenuItem>();
+			var kinds = new[] { new { Type = "qry", On = qry }, new { Type = "rewrite", On = rewrite }, new { Type = "map", On = map } };
+			foreach (var kind in kinds.Where(k => k.On))
+			{
+				var repo = new ESRtTableRepo();
+				repo.Connect(thisConn.m_stateForEsCore3);
+				var tbs = repo.GetAllForDesigner(UserId, kind.Type == "qry", kind.Type == "rewrite", kind.Type == "map");
+				if (tbs == null) { EchoError(repo); }
+				menus.Add(new MenuItem { Id = kind.Type, Type = kind.Type, Children = tbs.Select(t => new MenuItem { Id = t.Id.ToString(), Name = t.Name, Data = t.RtId }).ToList() });
+			}
+			return menus;
+		}
+
+		protected ESUsers _GetAllDesigners()
+		{
+			var repo = new ESUserRepo();
+			repo.Connect(st);
+			var designer = repo.GetOne(UserId);
+			return repo.GetAllDesigner(designer.Id, designer.DeptId, designer.OrgId);
+		}
+
+		/// <summary>
+		/// 模板的全部类别
+		/// </summary>
+		protected List<ESTmpClass> GetTmpClasses()
+		{
+			var repo = new ESTmpClassRepo();
+			repo.Connect(st);
+			var all = repo.GetAll();
+			if (all == null) { EchoError(repo); }
+			return all;
+		}
+
+		/// <summary>
+		/// 模板类别按 Path（以点分隔的类别Id）组成树
+		/// </summary>
+		protected List<MenuItem> MakeTmpClassesForTree(List<ESTmpClass> tmpClasses)
+		{
+			var root = new MenuItem { Children = new List<MenuItem>() };
+			foreach (var c in tmpClasses)
+			{
+				var par = root;
+				foreach (var key in c.Path.Split(new[] { '.' }, StringSplitOptions.RemoveEmptyEntries))
+				{
+					var it = par.Children.FirstOrDefault(m => m.Id == key);
+					if (it == null)
+					{
+						it = new MenuItem { Id = key, Children = new List<MenuItem>() };
+						par.Children.Add(it);
+					}
+					par = it;
+				}
+				par.Name = c.ClassName;
+				par.ClassId = c.ClassId;
+				par.Data = c.Path;
+			}
+			return root.Children;
+		}
+
+		/// <summary>
+		/// 临时表（模板）的表定义：各表及（withFlds 时）其字段
+		/// </summary>
+		protected ApiResult GetTmpTblDef(string rtId, bool withFlds)
+		{
+			var repo = new ESRtTableRepo();
+			repo.Connect(st);
+			var tbs = repo.GetAll(rtId, withFlds);
+			if (tbs == null) { EchoError(repo); }
+			return Api(tbs.Select(t => new TblDef
+			{
+				Id = t.Id,
+				Name = t.Name,
+				Style = t.Style,
+				Flds = t.Fields.Select(f => new FldDef { Id = f.Id, Name = f.Name, Type = (int)f.BaseType, StdType = (int)f.StdType, StdId = f.StdId, IsPk = f.IsPk }).ToList()
+			}).ToList());
 		}
 
 		#endregion //
