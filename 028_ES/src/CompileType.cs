@@ -950,6 +950,21 @@ public enum CESEnum_SysFld : int {
     sysRtId = 6,
     sysCreTime = 7,
 }
+/// <summary>
+/// The system role of a template field: the bill number and its parts, the bill sequence, the entry id, the ID and
+/// SecId; none for an ordinary field.
+/// </summary>
+public enum CESEnum_SysField : int {
+    none = 0,
+    BillNo = 1,
+    BillNoPartA = 2,
+    BillNoPartB = 3,
+    BillNoPartC = 4,
+    BillSeqNo = 5,
+    EntryId = 6,
+    ID = 7,
+    SecId = 8,
+}
 public enum CESEnum_SysFld_WebApi : int {
     sysUpdTime = 0,
     sysRcId = 1,

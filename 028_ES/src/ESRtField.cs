@@ -334,6 +334,14 @@ public class ESRtField : BOItem
         }
     }
 
+    /// <summary>
+    /// The field's system role: a field numbered by an auto-id standard is the bill number.
+    /// </summary>
+    public CESEnum_SysField SysType
+    {
+        get { return StdType == CESEnum_StdType.stdAutoId ? CESEnum_SysField.BillNo : CESEnum_SysField.none; }
+    }
+
     public ESRtFldStds FldStdList
     {
         get { return _FldStdList; }

@@ -367,6 +367,28 @@ public class cRepCaseRepo : BOSet
         if (!MainTable.UpdateByFilter("WiId")) ThrowError(MainTable.ErrInfo);
     }
 
+    /// <summary>Whether a case of template rtId is checked out (open); userNames lists who has them, comma separated.</summary>
+    public bool HasCheckoutRC(string rtId, ref string userNames)
+    {
+        ClearErr();
+        ClearValuesAndFilter();
+        MainTable.SetFilter("RtId", rtId);
+        MainTable.SetFilter("OpenState", 1);
+        if (!MainTable.GetList(false, "OpenByName"))
+        {
+            SetErr(MainTable.ErrInfo);
+            return false;
+        }
+        List<string> names = new List<string>();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            string name = MainTable.GetFldText("OpenByName", i);
+            if (!names.Contains(name)) names.Add(name);
+        }
+        userNames = string.Join(",", names);
+        return MainTable.RecordNum > 0;
+    }
+
     /// <summary>The template's case ids as a comma list.</summary>
     public string GetRcIds(string rtId)
     {

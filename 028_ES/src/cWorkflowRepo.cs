@@ -510,6 +510,70 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The processes other than pId (every one with 0) as "PId:PName" entries joined by ";", e.g. "2:Leave;4:Expense".
+    /// </summary>
+    public string GetAllWfs(int pId)
+    {
+        ClearErr();
+        IESRecordset rs = m_oDba.SelectTable("ES_WorkFlow", "PId,PName", new cESParams(), "PId");
+        string result = "";
+        while (rs != null && !rs.eof)
+        {
+            if (rs.get_fieldsInt("PId") != pId)
+                Pubfunc.f_appItemToList(rs.get_fieldsInt("PId") + ":" + rs.get_fieldsText("PName"), ref result, ";");
+            rs.MoveNext();
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// The tasks of the workflow of rtId that a user handles (normal, start and countersign tasks; those marked deleted
+    /// left out), for a rule to be bound to.
+    /// </summary>
+    public cWfTasks GetWftsUserCanOperator(string rtId)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        cWfTasks tasks = new cWfTasks();
+        foreach (cWfTask t in ReadTasks(where))
+        {
+            if (!t.IfDel && (t.TType == CESEnum_wfTaskType.normalTask || t.TType == CESEnum_wfTaskType.startTask || t.TType == CESEnum_wfTaskType.JointTask))
+                tasks.Add(t);
+        }
+        return tasks;
+    }
+
+    /// <summary>
+    /// The rules of template rtId (disabled ones too when containDisabled), that a workflow task can run.
+    /// </summary>
+    public cRules GetAllRules(string rtId, bool containDisabled)
+    {
+        ClearErr();
+        cRuleBaseRepo repo = new cRuleBaseRepo();
+        repo.JoinTrans(this);
+        CESType_FilterRule filter = new CESType_FilterRule();
+        filter.rtIds = rtId;
+        filter.ContainDisabled = containDisabled;
+        cRules rules = repo.GetAll(filter);
+        if (rules == null)
+            SetErr(repo.ErrDescription, CESEnum_ErrType.Customed);
+        return rules;
+    }
+
+    /// <summary>
+    /// Whether the task drawn as shapeName in wf has the co-manner flag (byFlag) or else the task type tType; false when
+    /// there is no such task.
+    /// </summary>
+    public bool CheckTaskBy(cWorkflow wf, string shapeName, bool byFlag, CESEnum_wftaskCoManner flag, CESEnum_wfTaskType tType = CESEnum_wfTaskType.unknown)
+    {
+        cWfTask t = wf.FindTask(shapeName);
+        if (t == null)
+            return false;
+        return byFlag ? t.Flag == flag : t.TType == tType;
+    }
+
+    /// <summary>
     /// Whether work items of task tId exist (running or done); reason lists their cases.
     /// </summary>
     public bool CheckDoExist(int tId, ref string reason)

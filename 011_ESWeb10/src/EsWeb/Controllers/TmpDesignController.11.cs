@@ -73,7 +73,7 @@ namespace EsWeb.Controllers{
                                 dba2 = DBHelper.CreateDba(st);
                             }
 
-                            string no = DBHelper.GetSysId_s(dba2, CESEnum_SysId.ESID_Auto2CtrlNo);
+                            string no = DBHelper.GetSysId_s(dba2, CESEnum_SysId.SysIdPicNo);
                             // The key is the 1-based sheet number plus the picture's original
                             // name, for example "2_Picture 3". Two pictures with the same name on
                             // one sheet make dic.Add throw partway through, after rows have been
@@ -220,6 +220,16 @@ namespace EsWeb.Controllers{
 			public SIZEL Size;
 			public RECTL ImageableArea;
 		}
+
+		// The Windows printer spooler calls that list a printer's paper forms (winspool.drv, kernel32).
+		[DllImport("winspool.drv")]
+		static extern int OpenPrinterA(string pPrinterName, ref IntPtr phPrinter, int pDefault);
+		[DllImport("winspool.drv")]
+		static extern int EnumFormsA(IntPtr hPrinter, int level, ref FORM_INFO_1 pForm, int cbBuf, ref int pcbNeeded, ref int pcReturned);
+		[DllImport("winspool.drv")]
+		static extern int ClosePrinter(IntPtr hPrinter);
+		[DllImport("kernel32")]
+		static extern int lstrcpyA(StringBuilder lpString1, IntPtr lpString2);
 
 		public ApiResult WpsGetPapers(){
 			PrintDocument pd = new PrintDocument();

@@ -225,8 +225,7 @@ namespace EsWeb.Controllers
                     // fields or the attached fields. "Qty" therefore clashes with an alias "qty".
                     bool hasFld = mtb.Fields.Exists(rf => String.Compare(rf.Name, name, StringComparison.CurrentCultureIgnoreCase) == 0 ||
                         String.Compare(rf.Alias, name, StringComparison.CurrentCultureIgnoreCase) == 0);
-                    if (!hasFld) hasFld = mtb.AttchFields.Exists(rf => String.Compare(rf.Name, name, StringComparison.CurrentCultureIgnoreCase) == 0 ||
-                        String.Compare(rf.Alias, name, StringComparison.CurrentCultureIgnoreCase) == 0);
+                    if (!hasFld) hasFld = mtb.AttchFields.Exists(rf => String.Compare(rf.Name, name, StringComparison.CurrentCultureIgnoreCase) == 0);
                     if (hasFld)
                     {
                         // 一个单据表内，附加字段跟实际字段存在同名的时候，需要特殊处理

@@ -86,13 +86,7 @@ namespace EsWeb.Controllers
             // links are ignored.
             attchFld.FldLinks.Clear();
             if (attchFld.LinkType != Enum_LinkType.enolink) {
-                attchFld.FldLinks.AddRange(links.Select(p1 => new ESRtFldLink {
-                    TabIdMe = p1.TabIdMe,
-                    TabIdOth = p1.TabIdOth,
-                    FldIdMe = p1.FldIdMe,
-                    FldIdOth = p1.FldIdOth,
-                    DotValue = p1.DotValue
-                }));
+                attchFld.FldLinks.AddRange(links.Select(p1 => p1.ToESRtFldLink()));
             }
             if (!repo.SaveLink(attchFld)) {
                 EchoError(repo);

@@ -388,7 +388,7 @@ namespace EsWeb.Controllers
             var flds = task.Flds;
 
             string s1 = "", s2 = "";
-            cExpressionWrapper.GetSysVar(ref s1, ref s2);
+            new cExpressionWrapper().GetSysVar(ref s1, ref s2);
             var m_arrSysVarNames = s2.Split(',');
             var m_arrSysVars = s1.Split(',');
 

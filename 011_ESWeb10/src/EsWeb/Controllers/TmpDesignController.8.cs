@@ -202,7 +202,7 @@ namespace EsWeb.Controllers
                 }
             }
 
-            WFShape shape = graphic.shapes.FirstOrDefault(t => t.shapeName == shapeName);
+            WFShape shape = graphic.shapes.FirstOrDefault(t => t.key == shapeName);
             // A shape lists its connecting lines as a comma-separated string; each is removed, and
             // the first failure stops the whole deletion.
             if (shape != null && shape.lines != "")
@@ -236,7 +236,7 @@ namespace EsWeb.Controllers
             {
                 // The drawn line and the workflow link are removed separately; a line missing from
                 // the drawing still lets the workflow link be deleted.
-                WFLine fLine = graphic.lines.FirstOrDefault(t => t.shapeName == shapeName);
+                WFLine fLine = graphic.lines.FirstOrDefault(t => t.key == shapeName);
                 if (fLine != null) graphic.lines.Remove(fLine);
 
                 CacheHelper.ClearTmpCache(m_oProc.RtId, st, this.Cache, 0, true);

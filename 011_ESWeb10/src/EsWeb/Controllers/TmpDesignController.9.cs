@@ -662,7 +662,7 @@ namespace EsWeb.Controllers
             }
 
             // Cached template data is dropped, so later requests read the new properties.
-            CacheHelper.ClearTmpCache(rtId, st, HttpContext.Cache);
+            CacheHelper.ClearTmpCache(rtId, st, Cache);
 
             return Api();
         }
@@ -720,7 +720,7 @@ namespace EsWeb.Controllers
                         EchoError(repTmp);
                     }
 
-                    CacheHelper.ClearTmpCache(tmp.RtId, st, HttpContext.Cache);
+                    CacheHelper.ClearTmpCache(tmp.RtId, st, Cache);
                 }
             }
 
