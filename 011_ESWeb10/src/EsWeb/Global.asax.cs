@@ -422,6 +422,32 @@ namespace EsWeb.Utility
             num = numIndex;
         }
 
+        /// <summary>
+        /// 保存模板图片: loads the template file into the shared workbook (which TmpCreateWebContent then reads),
+        /// exports its pictures to workDir, stores each as a picture of the template (ES_TmpPic, the old ones
+        /// cleared first) and renames it in the workbook to its picture number.
+        /// </summary>
+        public static void TmpSave_TmpPic(string rtId, string workDir, CESTypeConnState st, string tmpPath)
+        {
+            m_oXl = new Spire.Xls.Workbook();
+            m_oXl.LoadFromFile(tmpPath);
+            var arrPic = new List<List<object>>();
+            int num = 0;
+            GetTmpPics(workDir, ref arrPic, ref num, tmpPath, null);
+
+            var repo = new cTmpRepo();
+            repo.Connect(st, "", "");
+            repo.ClearTmpPic(rtId);
+            var names = new List<string>();
+            foreach (var pic in arrPic)
+            {
+                string cell = pic[idx_sh] + "_" + pic[idx_r] + "_" + pic[idx_c];
+                string no = repo.AddTmpPic(rtId, Path.Combine(workDir, "pic_" + cell + sPicExt));
+                names.Add(cell + "_" + pic[idx_name] + ":" + no);
+            }
+            ChangePicNames(string.Join(";", names));
+        }
+
        
         //将像素转化成 pt
         private static double Px2Pt(double v)

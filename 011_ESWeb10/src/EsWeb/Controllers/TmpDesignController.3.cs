@@ -620,9 +620,8 @@ namespace EsWeb.Controllers
             var webapis = webApis.Select(x => new {
                 x.Id,
                 x.Name,
-                x.FullPath,
-                x.AllowClientSave,
-                x.Try_Data
+                FullPath = x.Path,
+                Try_Data = x.RequestData
             });
             return Api(new {
                 webapis,
@@ -659,17 +658,17 @@ namespace EsWeb.Controllers
             // Only the fields the designer reads are projected, which keeps the rest of each table
             // out of the response.
             return tabs.Select(x => new {
-                ResId = x.ResId,
-                IsArray = x.IsArray,
-                SelectPath = x.SelectPath,
-                ArrayPath = x.ArrayPath,
-                Type = x.Type,
-                Fields = x.Fields.Select(y => new {
-                    FKResId = y.FKResId,
-                    ResId = y.ResId,
-                    RawXPath = y.RawXPath,
-                    CalDefined = y.CalDefined,
-                    Type = y.Type
+                ResId = x.ApiTId,
+                IsArray = x.TabType != CESEnum_WebApiTabType.Simple,
+                SelectPath = x.TabPath,
+                ArrayPath = x.TabType != CESEnum_WebApiTabType.Simple ? x.TabPath : "",
+                Type = x.TabType,
+                Fields = x.Flds.Select(y => new {
+                    FKResId = y.ApiTId,
+                    ResId = y.ApiFId,
+                    RawXPath = y.FldPath,
+                    CalDefined = !string.IsNullOrEmpty(y.DefaultVal),
+                    Type = y.DataType
                 })
             });
         }

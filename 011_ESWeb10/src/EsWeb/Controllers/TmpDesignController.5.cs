@@ -239,7 +239,7 @@ namespace EsWeb.Controllers
             var wfRepo = new cWorkflowRepo();
             wfRepo.Connect(thisConn.m_stateForEsCore3);
             var wftask = wfRepo.GetWftsUserCanOperator(rtId);
-            ESBase.Userdefine.DataRepository.cTmpRepo tmpRepo = new ESBase.Userdefine.DataRepository.cTmpRepo();
+            cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(thisConn.m_stateForEsCore3);
             var tmp = tmpRepo.GetOne(rtId, CESEnum_KeyName.esbyname, false, false);
 

@@ -9,5 +9,7 @@ namespace EsWeb.Models
     public class PostESRtField : ESRtField
     {
         public int Id;
+        /// <summary>The data domain (ESDataDomain.Id) chosen for the field.</summary>
+        public int DataDmId;
     }
 }
