@@ -78,6 +78,148 @@ namespace EsWeb.Controllers
                 
             });
         }
+
+        /// <summary>
+        /// 新建表：以提交的表名、样式和字段建一张取数表并建其数据表（optCreate 为 1 时）；返回新表的 Id，sheetId 为 -1 时用提交的表页
+        /// </summary>
+        private int Save_NewTable(ESRtTables rtTables, PostStyleFlds objPost, int sheetId)
+        {
+            var t = NewRtTable(objPost, objPost.newTableName, sheetId);
+            AddFldsToTab(t, objPost, null);
+            var rep = new ESRtTableRepo();
+            rep.Connect(st, "", "");
+            if (!rep.Add(ref t, objPost.optCreate == 1))
+            {
+                EchoError(rep);
+            }
+            return t.Id;
+        }
+
+        /// <summary>
+        /// 添加字段：把提交的新字段加到已有的表（tableName）并保存；返回该表的 Id
+        /// </summary>
+        private int Save_Add(ESRtTables rtTables, PostStyleFlds objPost, int sheetId)
+        {
+            var t = rtTables.FirstOrDefault(x => x.Name == objPost.tableName && (sheetId < 0 || x.SheetId == sheetId));
+            if (t == null)
+            {
+                return 0;
+            }
+            AddFldsToTab(t, objPost, null);
+            var rep = new ESRtTableRepo();
+            rep.Connect(st, "", "");
+            if (!rep.UpdateFlds(ref t, false))
+            {
+                EchoError(rep);
+            }
+            return t.Id;
+        }
+
+        /// <summary>
+        /// 映射：提交的字段映射到已有数据表（mapTableId）的字段（MapFld），加到已有的表（tableName）或新建的表，表绑定到该数据表；返回表的 Id
+        /// </summary>
+        private int Save_Map(ESRtTables rtTables, PostStyleFlds objPost)
+        {
+            var dbRep = new ESDBTableRepo();
+            dbRep.Connect(st, "", "");
+            var dbt = dbRep.GetOne(objPost.mapTableId, true);
+            if (dbt == null)
+            {
+                EchoError(dbRep);
+            }
+            var rep = new ESRtTableRepo();
+            rep.Connect(st, "", "");
+            var t = rtTables.FirstOrDefault(x => x.Name == objPost.tableName)
+                ?? NewRtTable(objPost, string.IsNullOrEmpty(objPost.newTableName) ? objPost.mapTableName : objPost.newTableName, -1);
+            AddFldsToTab(t, objPost, dbt);
+            if (!rep.MapToTable(ref t, dbt.Id))
+            {
+                EchoError(rep);
+            }
+            return t.Id;
+        }
+
+        private ESRtTable NewRtTable(PostStyleFlds objPost, string name, int sheetId)
+        {
+            var t = new ESRtTable
+            {
+                RtId = objPost.rtId,
+                SheetId = sheetId < 0 ? objPost.sheetId : sheetId,
+                Name = name,
+                Style = (CESEnum_TabStyle)objPost.style
+            };
+            // 扩展方向只对非简单表有效，交叉表取第二组
+            if (!objPost.simple)
+            {
+                if (t.Style == CESEnum_TabStyle.byRow)
+                {
+                    t.ExtDownward = objPost.extDownward;
+                }
+                else if (t.Style == CESEnum_TabStyle.byCol)
+                {
+                    t.ExtRightward = objPost.extRightward;
+                }
+                else if (t.Style == CESEnum_TabStyle.cross)
+                {
+                    t.ExtDownward = objPost.extDownward2;
+                    t.ExtRightward = objPost.extRightward2;
+                }
+            }
+            return t;
+        }
+
+        /// <summary>
+        /// 提交的字段按顺序编号；Id 为 0 的是新字段，取其区域、数据域，映射时绑定数据表中 MapFld 的字段
+        /// </summary>
+        private void AddFldsToTab(ESRtTable t, PostStyleFlds objPost, ESDBTable dbt)
+        {
+            var dds = new ESDataDomainRepo();
+            dds.Connect(st, "", "");
+            var allDataDm = dds.GetAll("");
+            for (int i = 0; i < objPost.defFlds.Count; i++)
+            {
+                var df = objPost.defFlds[i];
+                if (df.Id != 0)
+                {
+                    var old = t.Fields.ItemById(df.Id);
+                    if (old != null) { old.No = i; }
+                    continue;
+                }
+                int r1 = 0, c1 = 0, r2 = 0, c2 = 0;
+                if (!xlFunc.rngBound(df.DataRng, ref r1, ref c1, ref r2, ref c2))
+                {
+                    EchoError(-1, df.DataRng);
+                }
+                df.RtId = t.RtId;
+                df.SheetId = t.SheetId;
+                df.No = i;
+                df.Rf = r1;
+                df.Cf = c1;
+                df.Rt = r2;
+                df.Ct = c2;
+                var dd = allDataDm.FirstOrDefault(d => d.Name == df.DataType);
+                if (dd != null)
+                {
+                    df.IsIdentity = dd.IsIdentity;
+                    df.L = dd.DataLen;
+                }
+                if (dbt != null)
+                {
+                    var baseFld = dbt.Fields.FirstOrDefault(f => f.Name == df.MapFld);
+                    if (baseFld == null)
+                    {
+                        EchoError(-1, df.MapFld);
+                    }
+                    df.BaseFldId = baseFld.Id;
+                }
+                else
+                {
+                    df.RealName = "RealField_" + df.Name + "_";
+                }
+                df.DtName = t.Name;
+                t.Fields.Add(df);
+            }
+        }
         #endregion
 
 
