@@ -34,6 +34,10 @@ public class ESAttchField : BOItem
 
     public bool DataEncrypt;
     public bool DataDecrypt;
+    /// <summary>A picture or signature field.</summary>
+    public bool isImage { get { return SpecialBaseType == CESEnum_SpecialBaseType.pic || SpecialBaseType == CESEnum_SpecialBaseType.signature; } }
+    /// <summary>The file type of the field's attachment; empty where none is set.</summary>
+    public string AttachmentType = "";
     /// <summary>
     /// A value is shown masked only when it is encrypted and the user may not decrypt it.
     /// </summary>

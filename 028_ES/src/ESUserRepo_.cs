@@ -1051,7 +1051,7 @@ public partial class ESUserRepo : BOSet
     #endregion
 
     #region Public--GetRecentNewCase  获取最近新增案件搜藏
-    public string GetRecentNewCase(Int32 uId, Int32 recentUseNum, bool onlyWebFillable)
+    public string GetRecentNewCase(Int32 uId, Int32 recentUseNum, bool onlyWebFillable = false)
     {
         ClearErr();
         MainTable.SetFldValue("UserId", uId, uId);

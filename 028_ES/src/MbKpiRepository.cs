@@ -879,6 +879,9 @@ public class MbKpiItem
         }
     }
 
+    /// <summary>A dimension (ItemType 2) groups the data; a measure (1) is aggregated.</summary>
+    public bool IsGrp { get { return ItemType == 2; } }
+
     private int m_DtId;
     public int DtId
     {

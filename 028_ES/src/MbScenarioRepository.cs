@@ -162,6 +162,13 @@ public class MbScenario
     /// </summary>
     public string ActionBar { get; set; }
 
+    /// <summary>Whether a layout of the given show type and view ("_read", "_fill", "_prt" or a step id) is kept when a function's scenarios are first saved.</summary>
+    public static bool IsShowType(int showType, string wftid)
+    {
+        int tid;
+        return showType == 0 || wftid == "_read" || wftid == "_fill" || wftid == "_prt" || (int.TryParse(wftid, out tid) && tid > 0);
+    }
+
     /// <summary>
     /// 场景关联查表结构页面
     /// </summary>

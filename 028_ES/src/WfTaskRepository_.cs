@@ -24,6 +24,8 @@ public class WfTask
     public bool CanReturn { get => _canReturn; set => _canReturn = value; }
     public bool SaveRetData { get => _saveRetData; set => _saveRetData = value; }
     public bool CanBatchDealWi { get => _batchDealWi; set => _batchDealWi = value; }
+    /// <summary>Whether a mobile scenario is defined for the step (ES_MbScenarioLink).</summary>
+    public bool IsDefSen { get; set; }
 }
 
 public class WfTaskRepository : BOSet
@@ -43,6 +45,7 @@ public class WfTaskRepository : BOSet
         MainTable.AddField("CanReturn", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
         MainTable.AddField("SaveRetData", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
         MainTable.AddField("CanBatchDealWi", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
+        MainTable.AddField("IsDefSen", ESDataTypes.eInt, "", "", 0, false, CESEnum_SysId.none, false, "");
     }
 
     public WfTaskRepository() : base()
@@ -68,6 +71,7 @@ public class WfTaskRepository : BOSet
         item.CanReturn = MainTable.GetFldValue<int>("CanReturn", index) != 0;
         item.SaveRetData = MainTable.GetFldValue<int>("SaveRetData", index) == 1;
         item.CanBatchDealWi = MainTable.GetFldValue<int>("CanBatchDealWi", index) == 1;
+        item.IsDefSen = MainTable.GetFldValue<int>("IsDefSen", index) == 1;
         return item;
     }
 

@@ -11,6 +11,8 @@ namespace ESCore3
         public string OrdPath;
         public string FullName;
         public int OtherCanUpd;
+        /// <summary>Whether the category is a zone of the mobile site (no column holds it yet: false as read).</summary>
+        public bool IsMbZone;
 
         internal override void __n280381b4c8703632d91e387f()
         {

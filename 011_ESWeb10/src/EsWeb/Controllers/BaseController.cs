@@ -262,6 +262,11 @@ namespace EsWeb.Controllers
         {
             get { return st.loginInfo.userId; }
         }
+        /// <summary>The signed-in user's id; -1 without a login.</summary>
+        public int EmpId
+        {
+            get { return IsLogin ? UserId : -1; }
+        }
         public string UserName
         {
             get { return st.loginInfo.userName; }

@@ -502,7 +502,7 @@ namespace EsWeb.Controllers
               {
                   ly.pages.AddRange(ly.parts.Select(i => new Layout.Page()
                   {
-                      title = i.text,
+                      title = i.name,
                       parts = new List<string> { i.id }
                   }));
               }
@@ -511,8 +511,8 @@ namespace EsWeb.Controllers
           {
               ly.pages = scena.PageList.Select(i => new Layout.Page()
               {
-                  title = i.Title,
-                  parts = i.FldList.Select(x => x.Key).ToList()
+                  title = i.PageTitle,
+                  parts = ly.parts.Where(p => p.pageId == i.PageId).Select(p => p.id).ToList()
               }).ToList();
           }
           //end

@@ -282,7 +282,7 @@ namespace EsWeb.Controllers
             // When no scenario yet carries the function's link id, IsShowType decides which
             // layouts are kept; otherwise only show type 0 layouts and the read, fill and print
             // views pass, together with layouts with a blank wftid, which the loop then skips.
-            if (oldScenarios.FirstOrDefault(e => e.MbFuncLinkId == oFunc.LinkId) == null)
+            if (oldScenarios.FirstOrDefault(e => e.LinkId == oFunc.LinkId) == null)
             {
                 layouts = formLayout.layouts.Where(e => MbScenario.IsShowType(e.ShowType, e.wftid)).ToList();
             }
@@ -324,7 +324,7 @@ namespace EsWeb.Controllers
                     continue;
                 }
                 
-                var action = formLayout.actionBars.FirstOrDefault(a => a.bn == layout.wftid);
+                var action = formLayout.actionBars.FirstOrDefault(a => a.wftid == layout.wftid);
 
 
                 bool bFirstWfLink = false;

@@ -33,11 +33,11 @@ namespace EsWeb.Controllers
                 // and filtered by c1..c2.
                 if (r1 < r2)
                 {
-                    flds.AddRange(rtt.Fields.Where(fld => fld.R1 >= r1 && fld.R1 <= r2));
+                    flds.AddRange(rtt.Fields.Where(fld => fld.Rf >= r1 && fld.Rf <= r2));
                 }
                 else
                 {
-                    flds.AddRange(rtt.Fields.Where(fld => fld.C1 >= c1 && fld.C1 <= c2));
+                    flds.AddRange(rtt.Fields.Where(fld => fld.Cf >= c1 && fld.Cf <= c2));
                 }
             }
             return flds;
@@ -444,7 +444,7 @@ namespace EsWeb.Controllers
                 {
                     //明细页签为0时，联动过去的页签为0时，取第一行的page值
                     if (mbrng.TabId == 0)
-                        mbrng.TabId = mbrng.Items.Where(m => m.PageId != 0).Select(m => m.PageId).FirstOrDefault();
+                        mbrng.TabId = mbrng.Items.Where(m => m.RttId != 0).Select(m => m.RttId).FirstOrDefault();
                     var rtt = oESRtTables.FirstOrDefault(x => x.Id == mbrng.TabId);
                     foreach (var ri in mbrng.Items)
                     {

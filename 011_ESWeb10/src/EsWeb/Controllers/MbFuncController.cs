@@ -401,7 +401,7 @@ namespace EsWeb.Controllers
 
             var opItems = new List<dynamic>();
             // Aggregate items become the y axis, ordered by DataItemId so series order is stable.
-            var stsItems = kpi.Items.Where(n => n.IsGrp == false).OrderBy(n => n.DataItemId);
+            var stsItems = kpi.Items.Where(n => n.IsGrp == false).OrderBy(n => n.ItemId);
             foreach (var item in stsItems)
             {
                 var dotIdx = item.FullName.Split('.');

@@ -299,9 +299,11 @@ namespace EsWeb.Models
 		public class Part : BaseRange
 		{
 			public List<PartItem> items;
+			public int order;
 		}
 		public class Page
 		{
+			public int id;
 			public string title;
 			public List<string> parts;
 		}
@@ -413,7 +415,7 @@ namespace EsWeb.Models
 
 	public class Trigger : LabelV
 	{
-		public int scenarioType = 0;
+		public string scenarioType = "";
 		public string fid = ""; //被监控的字段。如v为空则从该字段拷贝。
 
 		public string hiddenFldNames = "";
@@ -536,12 +538,12 @@ namespace EsWeb.Models
         }
 	}
 
-	public class FromLayoutUtils
+	public static class FromLayoutUtils
 	{
 		/// <summary>
 		/// Unknown or null layout strings map to InGridAuto.
 		/// </summary>
-		public static Enum_RangeFldTitlePos SetPartLayout(string partLayout)
+		public static Enum_RangeFldTitlePos SetPartLayout(this string partLayout)
 		{
 			switch (partLayout)
 			{
@@ -560,7 +562,7 @@ namespace EsWeb.Models
 		/// GetPartLayout is the reverse of SetPartLayout, except that InGridAuto and any other
 		/// value give "". Feeding "" back into SetPartLayout returns InGridAuto.
 		/// </summary>
-		public static string GetPartLayout(Enum_RangeFldTitlePos fldTitlePos)
+		public static string GetPartLayout(this Enum_RangeFldTitlePos fldTitlePos)
 		{
 			switch (fldTitlePos)
 			{

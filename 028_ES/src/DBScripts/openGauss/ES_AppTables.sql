@@ -3803,7 +3803,7 @@ select a.*
 from ES_WfSelfAcl a
 ;
 create or replace view ES_v_WxWfTask as
-select a.*
+select a.*, case when exists (select 1 from ES_MbScenarioLink s where s.TId = a.tId) then 1 else 0 end as IsDefSen
 from ES_WfTask a
 ;
 create or replace view ES_v_WftRules as
