@@ -149,6 +149,10 @@ public class cESQryFld
 		}
 	}
 	public String OpCondSpecLinkRt = "";
+	/// <summary>A picture, a signature, or a file field (its values are attachment codes).</summary>
+	public bool IsPicFld { get { return SpecialBaseType == CESEnum_SpecialBaseType.pic; } }
+	public bool IsSignFld { get { return SpecialBaseType == CESEnum_SpecialBaseType.signature; } }
+	public bool IsLinkFld { get { return SpecialBaseType == CESEnum_SpecialBaseType.file || SpecialBaseType == CESEnum_SpecialBaseType.files; } }
 	public string GetLinkRtName()
     {
         string s = "";

@@ -19,7 +19,7 @@ namespace EsWeb.Controllers
         {
             // Columns are matched by field name or alias, and picture and signature fields are
             // handled alike. This query is lazy, so it is re-run on each enumeration below.
-            var picFlds = from DataColumn col in dt.Columns where flds.Items.Any(o=>(o.FldName == col.ColumnName || o.Alias == col.ColumnName) && (o.IsPicFld || o.IsSignFld)) select col.ColumnName;
+            var picFlds = from DataColumn col in dt.Columns where flds.Any(o=>(o.FldName == col.ColumnName || o.Alias == col.ColumnName) && (o.IsPicFld || o.IsSignFld)) select col.ColumnName;
             var picCodes = new List<string>();
             if (picFlds.Count() > 0)
             {
@@ -37,7 +37,7 @@ namespace EsWeb.Controllers
                     
                 }
             }
-            var linkFlds = from DataColumn col in dt.Columns where flds.Items.Any(o => (o.FldName == col.ColumnName || o.Alias == col.ColumnName) && (o.IsLinkFld)) select col.ColumnName;
+            var linkFlds = from DataColumn col in dt.Columns where flds.Any(o => (o.FldName == col.ColumnName || o.Alias == col.ColumnName) && (o.IsLinkFld)) select col.ColumnName;
             var linkCodes = new List<string>();
             if (linkFlds.Count() > 0)
             {

@@ -323,6 +323,16 @@ namespace EsWeb.Controllers
             public int FldId { get; set; }
             public int OpId { get; set; }
             public int RefFldId { get; set; }
+            /// <summary>The main table's field and the detail table's field that join a detail row to its main row.</summary>
+            public string MainFld { get; set; }
+            public string SubFld { get; set; }
+        }
+
+        /// <summary>A table of an initial-data import (by name) with the relations that join it to the main table.</summary>
+        public class InitDataRelsModel
+        {
+            public string Name { get; set; }
+            public List<InitDataRelModel> Rels { get; set; } = new List<InitDataRelModel>();
         }
 
         InitDataModel GetInitData(string rtId)

@@ -595,8 +595,59 @@ namespace EsWeb.Models
             return dt;
         }
 
+        /// <summary>
+        /// The cells of a book with the client's changes joined in (data: a JSON list of { t sheet, r row, c column,
+        /// v value, txt shown text, src source, s state }, URL-encoded when paramsIsEncoded); getTxt formats a
+        /// changed value that comes without its text.
+        /// </summary>
+        public static List<List<List<cell>>> JoinClnArrvToSession(string data, EsWeb.Utility.ESWebCore.WebBookRepo book, bool paramsIsEncoded, bool getTxt)
+        {
+            var cells = book.m_oXlBookData.cells;
+            if (string.IsNullOrEmpty(data)) return cells;
+            if (paramsIsEncoded) data = HttpUtility.UrlDecode(data);
+            foreach (JObject ht in JArray.Parse(data))
+            {
+                var cs = cells[(int)ht["t"]][(int)ht["r"]][(int)ht["c"]];
+                cs.v = (string)ht["v"];
+                if (ht["txt"] != null) cs.txt = (string)ht["txt"];
+                else if (getTxt)
+                {
+                    string v = cs.v, txt = "", style = "";
+                    book.moFormat.getValByStyle(cs.fid ?? "", ref v, ref txt, ref style);
+                    cs.txt = txt;
+                }
+                if (!string.IsNullOrEmpty(cs.v) && !string.IsNullOrEmpty((string)ht["src"])) cs.src = (string)ht["src"];
+                int s, sOld;
+                if (ht["s"] != null && int.TryParse((string)ht["s"], out s) && (!int.TryParse(cs.s, out sOld) || s < sOld)) cs.s = s.ToString();
+            }
+            return cells;
+        }
+
+        /// <summary>Sets the thread's number format (the invariant one, as the database writes numbers, when fmt is null) and returns the one it replaces.</summary>
+        public static NumberFormatInfo ChgDftNumberFormats(NumberFormatInfo fmt)
+        {
+            var culture = (CultureInfo)System.Threading.Thread.CurrentThread.CurrentCulture.Clone();
+            var old = culture.NumberFormat;
+            culture.NumberFormat = fmt ?? CultureInfo.InvariantCulture.NumberFormat;
+            System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+            return old;
+        }
+
+        /// <summary>The names of the picture, signature and file fields of a query, whose values are attachment codes.</summary>
+        public static List<string> GetLinkFldNames(IEnumerable<cESQryFld> flds)
+        {
+            return flds.Where(f => f.IsPicFld || f.IsSignFld || f.IsLinkFld).Select(f => string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias).ToList();
+        }
+
+        /// <summary>The names of the picture, signature and file fields of a table, whose values are attachment codes.</summary>
+        public static List<string> GetLinkFldNames(IEnumerable<ESRtField> flds)
+        {
+            var types = new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature, CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files };
+            return flds.Where(f => types.Contains(f.SpecialBaseType)).Select(f => f.Name).ToList();
+        }
+
         /// <summary>One page of a table with its total, as the lists of the client read it.</summary>
-        public static object MakeDataPage(DataTable dt, int page, int size, int total, object extra = null)
+        public static object MakeDataPage(this DataTable dt, int page, int size, int total, object extra = null)
         {
             var result = new Dictionary<string, object>
             {
