@@ -152,10 +152,10 @@ namespace EsWeb.Controllers
                 Op = "",
                 x.Title,
                 Content = "",
-                x.NtType,
-                x.Source,
-                x.PubTime,
-                x.OvTime,
+                NtType = x.NoticeType,
+                Source = x.DB,
+                PubTime = x.CreTime,
+                OvTime = x.ValidDates > 0 ? x.CreTime.AddDays(x.ValidDates) : (DateTime?)null,
             });
             return Api(new { Notices = data });
         }

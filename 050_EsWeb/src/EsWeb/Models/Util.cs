@@ -633,6 +633,27 @@ namespace EsWeb.Models
             return old;
         }
 
+        /// <summary>
+        /// A query's data filter (as cESQry._DataFilterStr2Object reads it) that the fields flds equal the values cond
+        /// holds under their alias or name ("|*1+|-0|" between several values); a field that cond does not name is left out.
+        /// </summary>
+        public static string ToQryCond(this Dictionary<string, string> cond, List<cESQryFld> flds)
+        {
+            if (cond == null || flds == null) return "";
+            var doc = new XmlDocument();
+            var root = doc.AppendChild(doc.CreateElement("c"));
+            foreach (var f in flds)
+            {
+                string v;
+                if (!cond.TryGetValue(string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias, out v) && !cond.TryGetValue(f.FldName, out v)) continue;
+                var item = (XmlElement)root.AppendChild(doc.CreateElement("i"));
+                item.SetAttribute("rtfId", f.FldId.ToString());
+                item.SetAttribute("op1", "=");
+                item.SetAttribute("v1", v);
+            }
+            return root.HasChildNodes ? doc.OuterXml : "";
+        }
+
         /// <summary>The names of the picture, signature and file fields of a query, whose values are attachment codes.</summary>
         public static List<string> GetLinkFldNames(IEnumerable<cESQryFld> flds)
         {
