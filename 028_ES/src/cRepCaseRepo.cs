@@ -192,6 +192,43 @@ public class cRepCaseRepo : BOSet
         return false;
     }
 
+    /// <summary>Records now as the time the case was printed, and the print at step tId (work item wiId) in ES_PrintLog.</summary>
+    public bool setPrintTime(string rcId, int tId, string wiId)
+    {
+        if (!setPrintTime(rcId)) return false;
+        string sql = "insert into ES_PrintLog (RcId, TId, WiId, PrnTime) values (?, ?, ?, ?)";
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        ps.SetInt(1, "TId", tId);
+        ps.SetText(2, "WiId", wiId ?? "");
+        ps.SetDate(3, "PrnTime", DateTime.Now);
+        if (m_oDba.ExecSql(ref sql, ps)) return true;
+        SetErr(m_oDba.errDescription);
+        return false;
+    }
+
+    /// <summary>Whether the case may be printed again at step wftId: fewer prints there than its template's PrintTimes (0: no limit).</summary>
+    public bool CheckPrintTimes(string rtId, string rcId, int wftId)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RtId", rtId);
+        int limit = 0;
+        using (IESRecordset rs = m_oDba.ExecQuery("select PrintTimes from ES_TmpProp where RtId = ?", ps))
+        {
+            if (rs == null) { SetErr(m_oDba.errDescription); return false; }
+            if (!rs.eof) limit = rs.get_fieldsInt("PrintTimes");
+        }
+        if (limit <= 0) return true;
+        ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        ps.SetInt(1, "TId", wftId);
+        using (IESRecordset rs = m_oDba.ExecQuery("select count(1) as n from ES_PrintLog where RcId = ? and TId = ?", ps))
+        {
+            if (rs == null) { SetErr(m_oDba.errDescription); return false; }
+            return rs.get_fieldsInt("n") < limit;
+        }
+    }
+
     /// <summary>Adds a new case, filled now by the given user (by its Filler when none is given).</summary>
     public bool AddCase(ref cRepCase rc, bool immediate = false, int userId = 0, string userName = "")
     {

@@ -1545,6 +1545,14 @@ create table if not exists ES_RepairDataStep (
     primary key (TaskId, StepNo)
 )
 ;
+-- A case's prints, each at a workflow step (cRepCaseRepo.setPrintTime), which its template's PrintTimes limits.
+create table if not exists ES_PrintLog (
+    RcId varchar(20),
+    TId int,
+    WiId varchar(20),
+    PrnTime timestamp
+)
+;
 create table if not exists ES_RepCase (
     RcId varchar(20),
     RtId varchar(20),
