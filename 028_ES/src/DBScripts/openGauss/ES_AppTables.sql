@@ -1545,6 +1545,14 @@ create table if not exists ES_RepairDataStep (
     primary key (TaskId, StepNo)
 )
 ;
+-- A case's prints, each at a workflow step (cRepCaseRepo.setPrintTime), which its template's PrintTimes limits.
+create table if not exists ES_PrintLog (
+    RcId varchar(20),
+    TId int,
+    WiId varchar(20),
+    PrnTime timestamp
+)
+;
 create table if not exists ES_RepCase (
     RcId varchar(20),
     RtId varchar(20),
@@ -3803,7 +3811,7 @@ select a.*
 from ES_WfSelfAcl a
 ;
 create or replace view ES_v_WxWfTask as
-select a.*
+select a.*, case when exists (select 1 from ES_MbScenarioLink s where s.TId = a.tId) then 1 else 0 end as IsDefSen
 from ES_WfTask a
 ;
 create or replace view ES_v_WftRules as
