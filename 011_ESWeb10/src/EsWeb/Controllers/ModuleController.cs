@@ -576,7 +576,7 @@ namespace EsWeb.Controllers {
 		/// </summary>
 		protected List<MenuItem> MakeTmpClassesForTree(List<ESTmpClass> tmpClasses)
 		{
-			var root = new MenuItem { Children = new List<MenuItem>() };
+			var root = new MenuItem();
 			foreach (var c in tmpClasses)
 			{
 				var par = root;
@@ -585,7 +585,7 @@ namespace EsWeb.Controllers {
 					var it = par.Children.FirstOrDefault(m => m.Id == key);
 					if (it == null)
 					{
-						it = new MenuItem { Id = key, Children = new List<MenuItem>() };
+						it = new MenuItem { Id = key };
 						par.Children.Add(it);
 					}
 					par = it;

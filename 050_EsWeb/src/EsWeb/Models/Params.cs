@@ -16,7 +16,7 @@ namespace EsWeb.Models
         public string Badge;
         public int ClassId;
         public int InsIdx;
-        public List<MenuItem> Children;
+        public List<MenuItem> Children = new List<MenuItem>();
     }
 
     /// <summary>A right granted to a role (AuthBy 0) or a user (AuthBy 1).</summary>
