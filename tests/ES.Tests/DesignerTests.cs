@@ -1,0 +1,95 @@
+using CLDBCommon;
+using CommonLib;
+using ES_Pub_Functions;
+using Xunit;
+
+namespace ES_Tests
+{
+    /// <summary>
+    /// What the web template designer (TmpDesignController) reads of a template: the workflow steps a rule can be
+    /// bound to, whether a step can be returned to, and the cases still checked out before the template is opened.
+    /// </summary>
+    [Collection("ES database")]
+    public class DesignerTests
+    {
+        private readonly EsDatabase db;
+
+        public DesignerTests(EsDatabase db)
+        {
+            this.db = db;
+        }
+
+        private static void AddTask(IDBAccessor dba, string rtId, int pId, CESEnum_wfTaskType type, string name, bool deleted = false)
+        {
+            cESParams v = new cESParams();
+            v.SetInt(0, "TId", DBHelper.GetSysId(dba, CESEnum_SysId.SysIdTId));
+            v.SetText(1, "RtId", rtId);
+            v.SetInt(2, "PId", pId);
+            v.SetInt(3, "TType", (int)type);
+            v.SetText(4, "TName", name);
+            v.SetInt(5, "DelFlag", deleted ? 1 : 0);
+            Assert.True(dba.InsertTable("ES_WfTask", v), dba.errDescription);
+        }
+
+        [Fact]
+        public void TheStepsARuleCanBeBoundToAreThoseAUserHandles()
+        {
+            IDBAccessor dba = db.Dba();
+            string rtId = db.Unique("rt");
+            int pId = DBHelper.GetSysId(dba, CESEnum_SysId.SysIdPid);
+            AddTask(dba, rtId, pId, CESEnum_wfTaskType.startTask, "Fill in");
+            AddTask(dba, rtId, pId, CESEnum_wfTaskType.normalTask, "Review");
+            AddTask(dba, rtId, pId, CESEnum_wfTaskType.JointTask, "Countersign");
+            AddTask(dba, rtId, pId, CESEnum_wfTaskType.transTask, "Hand on");
+            AddTask(dba, rtId, pId, CESEnum_wfTaskType.TermTask, "Close");
+            AddTask(dba, rtId, pId, CESEnum_wfTaskType.normalTask, "Old review", true);
+            dba.CommitTrans();
+
+            cWorkflowRepo repo = new cWorkflowRepo();
+            repo.Connect(db.Dba());
+            cWfTasks tasks = repo.GetWftsUserCanOperator(rtId);
+            Assert.Equal(new[] { "Fill in", "Review", "Countersign" }, System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Select(tasks, t => t.TName)));
+        }
+
+        [Fact]
+        public void AStepIsCheckedByItsCoMannerOrByItsType()
+        {
+            cWorkflow wf = new cWorkflow();
+            wf.AddTask(new cWfTask { TName = "Review", ShapeName = "S1", Flag = CESEnum_wftaskCoManner.parallel, TType = CESEnum_wfTaskType.normalTask });
+            wf.AddTask(new cWfTask { TName = "Close", ShapeName = "S2", TType = CESEnum_wfTaskType.TermTask });
+
+            cWorkflowRepo repo = new cWorkflowRepo();
+            Assert.True(repo.CheckTaskBy(wf, "S1", true, CESEnum_wftaskCoManner.parallel));
+            Assert.False(repo.CheckTaskBy(wf, "S1", false, CESEnum_wftaskCoManner.unknown, CESEnum_wfTaskType.TermTask));
+            Assert.True(repo.CheckTaskBy(wf, "S2", false, CESEnum_wftaskCoManner.unknown, CESEnum_wfTaskType.TermTask));
+            Assert.False(repo.CheckTaskBy(wf, "S3", true, CESEnum_wftaskCoManner.parallel));
+        }
+
+        [Fact]
+        public void ATemplatesCheckedOutCasesNameWhoHasThem()
+        {
+            IDBAccessor dba = db.Dba();
+            string rtId = db.Unique("rt");
+            string[,] cases = { { "Ann", "1" }, { "Bob", "0" }, { "Ann", "1" }, { "Cid", "1" } };
+            for (int i = 0; i < cases.GetLength(0); i++)
+            {
+                cESParams v = new cESParams();
+                v.SetText(0, "RcId", db.Unique("rc"));
+                v.SetText(1, "RtId", rtId);
+                v.SetText(2, "OpenByName", cases[i, 0]);
+                v.SetInt(3, "OpenState", int.Parse(cases[i, 1]));
+                Assert.True(dba.InsertTable("ES_RepCase", v), dba.errDescription);
+            }
+            dba.CommitTrans();
+
+            cRepCaseRepo repo = new cRepCaseRepo();
+            repo.Connect(db.Dba());
+            string names = "";
+            Assert.True(repo.HasCheckoutRC(rtId, ref names));
+            Assert.Equal("Ann,Cid", names);
+            names = "";
+            Assert.False(repo.HasCheckoutRC(db.Unique("rt"), ref names));
+            Assert.Equal("", names);
+        }
+    }
+}
