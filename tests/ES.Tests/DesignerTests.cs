@@ -66,6 +66,20 @@ namespace ES_Tests
         }
 
         [Fact]
+        public void TheDesignersListedHoldTheUserButNoUserWithoutTheDesignerRole()
+        {
+            ESUser me = db.NewUser("Pw-12345");
+            ESUser other = db.NewUser("Pw-12345");
+
+            ESUserRepo repo = new ESUserRepo();
+            repo.Connect(db.App, "", "");
+            ESUsers designers = repo.GetAllDesigner(me.Id, me.DeptId, 0);
+            Assert.NotNull(designers);
+            Assert.True(designers.ContainsId(me.Id));
+            Assert.False(designers.ContainsId(other.Id));
+        }
+
+        [Fact]
         public void ATemplatesCheckedOutCasesNameWhoHasThem()
         {
             IDBAccessor dba = db.Dba();
