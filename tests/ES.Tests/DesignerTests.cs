@@ -80,6 +80,18 @@ namespace ES_Tests
         }
 
         [Fact]
+        public void AFieldNameTakesTheDomainOfAWholeMatchWordBeforeOneThatIsOnlyPartOfIt()
+        {
+            ESDataDomains dds = new ESDataDomains();
+            dds.Add("Text", new ESDataDomain { Name = "Text", MatchPattern = "name,Date" }, 1);
+            dds.Add("Day", new ESDataDomain { Name = "Day", MatchPattern = "startdate" }, 2);
+
+            Assert.Equal("Day", ESDataDomain.GetTypeIndex(dds, "StartDate").Name);
+            Assert.Equal("Text", ESDataDomain.GetTypeIndex(dds, "EndDate").Name);
+            Assert.Null(ESDataDomain.GetTypeIndex(dds, "Qty"));
+        }
+
+        [Fact]
         public void ATemplatesCheckedOutCasesNameWhoHasThem()
         {
             IDBAccessor dba = db.Dba();
