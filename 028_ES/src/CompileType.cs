@@ -161,6 +161,8 @@ public enum CESEnum_BaseType : int {
     esbYes = esBaseTypeNum,
     // The spellings of MiviBex.BLL.
     BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
+    // The spellings of the web's forms (ESEnum_DataType).
+    Tm = esBaseTypeDate, Txt = esBaseTypeString,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,

@@ -39,6 +39,9 @@ public class ESRtField : BOItem
         set { _DBField.BaseType = value; }
     }
 
+    /// <summary>The base type as a number, as the web's forms compare it.</summary>
+    public int Type { get { return (int)BaseType; } }
+
     public string DataType
     {
         get { return _DBField.DataType; }

@@ -27,6 +27,13 @@ public static class Pubfunc
     //用以进行文件名的检查
     private static Regex InvalidNameChars = new Regex("[\\/\\*\\?<>\\|'\"]+");
 
+    /// <summary>The request a thread works for (HttpContext.Current), which a worker thread is handed.</summary>
+    public static System.Web.HttpContext HttpContext
+    {
+        get { return System.Web.HttpContext.Current; }
+        set { System.Web.HttpContext.Current = value; }
+    }
+
     /// <summary>
     /// Fills the 62-entry alphabet in a fixed order: 26 lowercase, then 26 uppercase, then 10
     /// digits. RandomString and RandomNumberStr index into it by position, so the size must stay at

@@ -258,12 +258,12 @@ namespace EsWeb.Controllers
 							byte[] file = mss.ToArray();
 							var fileExt = ".zip";
 
-							string dit = System.IO.Path.Combine(HttpContext.Current.Server.MapPath(@"\"), "htmlExport");
+							string dit = System.IO.Path.Combine(System.Web.HttpContext.Current.Server.MapPath(@"\"), "htmlExport");
 							if (!System.IO.Directory.Exists(dit))
 								System.IO.Directory.CreateDirectory(dit);
 							string realName = "htmlExport" + fileExt;
 							ESBasic.Helpers.FileHelper.CreateFile(dit + @"\" + realName, file);
-							CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, null, realName, dit + @"\" + realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+							Util.SaveFile(Cache, null, realName, "application/zip", token, (int)CESEnum_UploadFileStatus.Success, "", "", dit + @"\" + realName);
 
 							//删除
 							if (System.IO.Directory.Exists(tmpDir))
@@ -278,12 +278,12 @@ namespace EsWeb.Controllers
 					if(exportFileType == CESEnum_ExportFileType.WordOrExcelOnly || exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
 					{
 						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly ? ".xlsx" : ".zip");
-						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+						Util.SaveFile(Cache, ms, realName, "", token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
 					}
 					else
 					{
 						string realName = "temp.zip";
-						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+						Util.SaveFile(Cache, ms, realName, "", token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
 					}
 					
 				}
