@@ -287,6 +287,29 @@ public partial class ESCasePic : BOSet
         return r;
     }
 
+    /// <summary>The file names of the numbered pictures (ES_CasePic, by name or number.type) or links (ES_CaseLink); number → name.</summary>
+    public Dictionary<string, string> GetPicLinkFileName(CESEnum_PicOrLink type, string nos)
+    {
+        Dictionary<string, string> r = new Dictionary<string, string>();
+        if (string.IsNullOrEmpty(nos)) return r;
+        cESParams ps = new cESParams();
+        bool pic = type == CESEnum_PicOrLink.ePic;
+        string sql = pic ? "select No,Name,Type from ES_CasePic where No in (" + inList(nos, ps) + ")"
+            : "select No,FileName as Name from ES_CaseLink where No in (" + inList(nos, ps) + ")";
+        IESRecordset rs = m_oDba.ExecQuery(sql, ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        using (rs)
+        {
+            while (!rs.eof)
+            {
+                string no = rs.get_fieldsText("No"), name = rs.get_fieldsText("Name");
+                r[no] = string.IsNullOrEmpty(name) ? (pic ? no + "." + rs.get_fieldsText("Type") : no) : name;
+                rs.MoveNext();
+            }
+        }
+        return r;
+    }
+
     /// <summary>The template's cases that have pictures or links, as a comma list.</summary>
     public string cbh(string rtId)
     {

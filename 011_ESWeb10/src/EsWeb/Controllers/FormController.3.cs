@@ -708,7 +708,7 @@ namespace EsWeb.Controllers
 		{
 			// Columns whose names parse as field ids of picture-style fields. Names that are not
 			// numbers give 0 and normally match no field.
-			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.图片).Select(c => c.ColumnName);
+			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)) != null && new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature }.Contains(flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)).SpecialBaseType)).Select(c => c.ColumnName);
 			List<string> picIds = new List<string>();
 			if (picFlds.Count() > 0)
 			{
@@ -725,7 +725,7 @@ namespace EsWeb.Controllers
 			}
 
 			//连接字段
-			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.关联).Select(c => c.ColumnName);
+			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)) != null && new[] { CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files }.Contains(flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)).SpecialBaseType)).Select(c => c.ColumnName);
 			List<string> laIds = new List<string>();
 			if (laFlds.Count() > 0)
 			{
