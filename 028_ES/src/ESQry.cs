@@ -205,6 +205,8 @@ public class cESQrySubTab
     public int DtId;
     public int Num;
     public cESQryFlds Flds = new cESQryFlds();
+    /// <summary>The sub-table's data set (its table id, name and alias), as the query's main one is its Ds.</summary>
+    public cESQrySubTab Ds { get { return this; } }
     public bool IsDistinct;
     public string Alias = "";
   public int LabelColor=-1;

@@ -11,6 +11,8 @@ public class cBODesignAci
     public bool Qry = false;
     public bool Rewrite = false;
     public bool Map = false;
+    /// <summary>A designer with every right: design, query, rewrite and map.</summary>
+    public bool fullAdmin { get { return Dgn && Qry && Rewrite && Map; } }
 }
 
 [Serializable]

@@ -28,7 +28,7 @@ namespace EsWeb.Controllers
             repo.Connect(st);
 
             ESDBTablesWord dbTabs = repo.GetAll(
-                new CESFilterType.CESType_FilterTable() { rtId = rtId }
+                new CESType_FilterTable() { rtId = rtId }
                 );
             if (dbTabs == null) EchoError(repo);
 
@@ -191,7 +191,7 @@ namespace EsWeb.Controllers
             CLDBCommon.IESRecordset drops = stdDrops.Execute(stdDrop);
             if (drops == null) EchoError(stdDrops);
 
-            return EsWeb.Utility.Util.ToDataTable(drops);
+            return Util.ToDataTable(drops);
         }
 
         private ESRtTablesWord GetRtTablesWord(string rtId)
@@ -208,7 +208,7 @@ namespace EsWeb.Controllers
             ESTmpWordRepo repo = new ESTmpWordRepo();
             repo.Connect(st);
 
-            ESTmpWord tmp = repo.GetOne(rtId, ESBase.Consts.CASCommon.CESEnum_KeyName.esByRt, withTmpFile, "", false, getSub);
+            ESTmpWord tmp = repo.GetOne(rtId, CESEnum_KeyName.esByRt, withTmpFile, "", false, getSub);
             if (tmp == null) EchoError(repo);
 
             return tmp;
@@ -269,8 +269,8 @@ namespace EsWeb.Controllers
 
             ESLogItem logItem = new ESLogItem()
             {
-                FuncName = ESBase.Consts.mRm.GetString("R84196"),
-                OpDesc = ESBase.Consts.mRm.GetString("R84109") + ":" + tmp.RtName + "," + ESBase.Consts.mRm.GetString("R84196"),
+                FuncName = mRm.GetString("R84196"),
+                OpDesc = mRm.GetString("R84109") + ":" + tmp.RtName + "," + mRm.GetString("R84196"),
                 AppNo = (int)CESEnum_AppNo.WebUpload,
                 LogType = (int)CESEnum_LogType.UserOperation,
                 RtId = tmp.RtId,
@@ -400,7 +400,7 @@ namespace EsWeb.Controllers
             var qryRepo = new cRuleQryRepo();
             qryRepo.Connect(st);
             var rqs = qryRepo.GetAll(
-                new CESFilterType.CESType_FilterRule() { 
+                new CESType_FilterRule() { 
                     rtIds = rtId,
                     SuperRuleType = CESEnum_SuperRuleType.BizRule
                 });
@@ -570,7 +570,7 @@ namespace EsWeb.Controllers
             ESFillStdRepo repoFillStds = new ESFillStdRepo();
             repoFillStds.Connect(st);
             var fillStds = repoFillStds.GetAll(
-                new CESFilterType.CESType_FilterDropdown() 
+                new CESType_FilterDropdown() 
                 {   stdType = CESEnum_StdType.stdDropdown,
                     Ids = string.Join(",", fdbTabs.Select(t => t.StdId).Distinct())
                 });
@@ -599,7 +599,7 @@ namespace EsWeb.Controllers
             {
                 return;
             }
-            System.Data.DataTable dt = EsWeb.Utility.Util.ToDataTable(rs);
+            System.Data.DataTable dt = Util.ToDataTable(rs);
 
             //处理入参
             MakeData(dt, data, rule, tabs);
