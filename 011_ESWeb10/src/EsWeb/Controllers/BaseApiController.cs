@@ -101,6 +101,19 @@ namespace EsWeb.Controllers
             return ret;
         }
 
+        /// <summary>The tables of a word template, with the user's rights on it (cESM.GetBenchTmpTable_Word).</summary>
+        protected ESRtTables GetWordTmpTables(string rtId)
+        {
+            var ret = new ESRtTables();
+            var esm = new cESM();
+            esm.Connect(st, "", st.webLocalDBKey);
+            if (!esm.GetBenchTmpTable_Word(ref ret, rtId, st.loginInfo.userId))
+            {
+                EchoError(esm);
+            }
+            return ret;
+        }
+
         protected ESRtTables GetRtTables(string rtId)
         {
             var repo = new ESRtTableRepo();
