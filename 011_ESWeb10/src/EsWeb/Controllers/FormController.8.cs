@@ -461,6 +461,87 @@ namespace EsWeb.Controllers
             return Api(redir);
         }
 
+        /// <summary>The value of query field fldId in the clicked row's values (under its alias or name, or as column F{id}).</summary>
+        private static string QryFldVal(cESQryFlds qrys, int fldId, Dictionary<string, object> vals)
+        {
+            var f = qrys.ItemById(fldId);
+            object v = null;
+            if (f != null && vals != null && !vals.TryGetValue(string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias, out v) && !vals.TryGetValue(f.FldName, out v))
+                vals.TryGetValue("F" + fldId, out v);
+            return Convert.ToString(v);
+        }
+
+        /// <summary>
+        /// The link a record-type query field opens for the row: the one whose template its option spec
+        /// (OpCondSpecLinkRt, each [table].[field] replaced by the row's value) names when run by the rule agent, else its
+        /// first link; null when the spec names none.
+        /// </summary>
+        private cQryFldLink GetFldLinkOptionRt(cESQryFld qryFld, Dictionary<string, object> vals, cESQryFlds qrys)
+        {
+            if (string.IsNullOrEmpty(qryFld.OpCondSpecLinkRt)) return qryFld.FldLinks.Count > 0 ? qryFld.FldLinks[0] : null;
+            string spec = qryFld.OpCondSpecLinkRt;
+            foreach (Match m in Regex.Matches(spec, @"\[(\w+)\].\[(\w+)\]"))
+            {
+                cESQryFld f = qrys.Item(m.Groups[2].Value);
+                spec = spec.Replace(m.Value, EsFuncBook.ToSpecLiteral(f == null ? "" : QryFldVal(qrys, f.FldId, vals), f != null && f.BaseType == CESEnum_BaseType.esBaseTypeNum));
+            }
+            var agent = new cRuleAgent();
+            agent.Connect(st, "", "");
+            var rs = agent.ApplySimple(spec, 0, 1);
+            if (agent.ErrNumber != 0) EchoError(agent);
+            if (rs == null || rs.eof) return null;
+            string rtId = rs.get_fieldsText(0, null);
+            return qryFld.FldLinks.FirstOrDefault(l => l.LinkRtId == rtId);
+        }
+
+        /// <summary>The address of a query field's URL link: each {fieldId} replaced by the row's value, the link's parameters appended.</summary>
+        private string GetFldLinkUrl(cESQryFlds qrys, cQryFldLink flink, Dictionary<string, object> vals)
+        {
+            string url = Regex.Replace(flink.LinkToUrl, @"\{(\d+)\}", m => QryFldVal(qrys, int.Parse(m.Groups[1].Value), vals));
+            string query = string.Join("&", GetFldLinkParam(qrys, flink, vals).Select(p => p.fld + "=" + HttpUtility.UrlEncode(p.val)));
+            if (query != "") url += (url.IndexOf('?') < 0 ? "?" : (url.EndsWith("?") || url.EndsWith("&") ? "" : "&")) + query;
+            return url.StartsWith("http") ? url : "http://" + url;
+        }
+
+        /// <summary>
+        /// The parameters of a query field's link ("name=fieldId[:cond:fill]", comma-separated) with the row's values; without
+        /// flags the edit mode sets them, as the mobile site's query links do (EsFuncBook.QryOpenLink).
+        /// </summary>
+        private List<LinkPara> GetFldLinkParam(cESQryFlds qrys, cQryFldLink flink, Dictionary<string, object> vals)
+        {
+            var ret = new List<LinkPara>();
+            if (string.IsNullOrEmpty(flink.LinkPara)) return ret;
+            foreach (string s in flink.LinkPara.Split(','))
+            {
+                string[] parts = s.Split(':');
+                string[] kv = parts[0].Split('=');
+                cESQryFld f = qrys.ItemById(int.Parse(kv[1]));
+                if (f == null) continue;
+                var p = new LinkPara { fld = kv[0], bt = f.BaseType, val = QryFldVal(qrys, f.FldId, vals) };
+                if (parts.Length >= 3) { p.cond = int.Parse(parts[1]); p.fill = int.Parse(parts[2]); }
+                else if (flink.LinkEditMode < CESEnum_linkOpenType.create) { p.cond = 1; p.fill = 0; }
+                else if (flink.LinkEditMode == CESEnum_linkOpenType.editOrCreate) { p.cond = 1; p.fill = 1; }
+                else { p.cond = 0; p.fill = 1; }
+                ret.Add(p);
+            }
+            return ret;
+        }
+
+        /// <summary>The parameters as cESM.GetLinkCaseRcId takes them: column i holds parameter i's name, base type, value, cond and fill.</summary>
+        private static object[,] GetFldLinkParamArr(List<LinkPara> linkParams)
+        {
+            var arr = new object[6, linkParams.Count];
+            for (int i = 0; i < linkParams.Count; i++)
+            {
+                arr[0, i] = linkParams[i].fld;
+                arr[1, i] = linkParams[i].bt;
+                arr[2, i] = linkParams[i].val;
+                arr[3, i] = linkParams[i].cond;
+                arr[4, i] = linkParams[i].fill;
+            }
+            return arr;
+        }
+
         /// <summary>
         /// Collects only the parameters marked fill == 1, grouped by field name with case ignored.
         /// Repeated fields build up their values in order, so two parameters for "Amt" give one

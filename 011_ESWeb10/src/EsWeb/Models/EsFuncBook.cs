@@ -3474,7 +3474,7 @@ namespace EsWeb.Models
             return result;
         }
 
-        private static string ToSpecLiteral(string value, bool isNumeric)
+        internal static string ToSpecLiteral(string value, bool isNumeric)
         {
             if (value == null) value = "";
             decimal num;
