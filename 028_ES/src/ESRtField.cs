@@ -39,6 +39,9 @@ public class ESRtField : BOItem
         set { _DBField.BaseType = value; }
     }
 
+    /// <summary>The base type as a number, as the web's forms compare it.</summary>
+    public int Type { get { return (int)BaseType; } }
+
     public string DataType
     {
         get { return _DBField.DataType; }
@@ -332,6 +335,14 @@ public class ESRtField : BOItem
 
             return _FldStdList.Item(0).StdType;
         }
+    }
+
+    /// <summary>
+    /// The field's system role: a field numbered by an auto-id standard is the bill number.
+    /// </summary>
+    public CESEnum_SysField SysType
+    {
+        get { return StdType == CESEnum_StdType.stdAutoId ? CESEnum_SysField.BillNo : CESEnum_SysField.none; }
     }
 
     public ESRtFldStds FldStdList
