@@ -1520,7 +1520,7 @@ public partial class ESUserRepo : BOSet
                 ? "delete from ES_User where UserId in (select UserId from " + to + " where UserId in (" + ids + "))"
                 : "insert into ES_User (UserId, UserName, DispName, UserLogin, UserPwd, PwdType, P2, MobilePhone, Email, IsOuter, RegState, AccState, DeptId)"
                   + " select UserId, UserName, UserName, UserLogin, UserPwd, PwdType, P2, MobilePhone, Email, IsOuter, " + state + ", 0,"
-                  + " (select DeptId from ES_Dept where DeptNo = case when coalesce(IsOuter, 0) = 1 then '_out' else '_root' end)"
+                  + " (select d.DeptId from ES_Dept d where d.DeptNo = case when coalesce(r.IsOuter, 0) = 1 then '_out' else '_root' end)"
                   + " from " + from + " r where UserId in (" + ids + ") and not exists (select 1 from ES_User x where x.UserId = r.UserId)";
             if (!m_oDba.ExecSql(ref sql, new cESParams())) ThrowError(m_oDba.errDescription);
             sql = "delete from " + from + " where UserId in (select UserId from " + to + " where UserId in (" + ids + "))";
