@@ -334,12 +334,21 @@ public class ESDeptRepo : BOSet
         }
     }
 
-    /// <summary>Deletes the department deptId, which must hold no users and no sub-departments.</summary>
+    /// <summary>
+    /// Deletes the department deptId (its number, as the web's department pages and the master-data sync give it, or
+    /// its id), which must hold no users and no sub-departments.
+    /// </summary>
     public bool Delete(string deptId, IDBAccessor dba = null)
     {
         IDBAccessor db = dba ?? m_oDba;
         int id;
-        if (!int.TryParse(deptId, out id)) { SetErr("No department " + deptId + "."); return false; }
+        cESParams np = new cESParams();
+        np.SetText(0, "DeptNo", deptId);
+        IESRecordset nrs = db.ExecQuery("select DeptId from ES_Dept where DeptNo = ?", np);
+        bool byNo = nrs != null && !nrs.eof;
+        id = byNo ? nrs.get_fieldsInt(0, 0) : 0;
+        nrs?.Dispose();
+        if (!byNo && !int.TryParse(deptId, out id)) { SetErr("No department " + deptId + "."); return false; }
         cESParams ps = new cESParams();
         ps.SetInt(0, "DeptId", id);
         ps.SetInt(1, "SuperId", id);
@@ -355,7 +364,7 @@ public class ESDeptRepo : BOSet
         return false;
     }
 
-    /// <summary>Deletes each department of the comma list deptIds that can be deleted; deletedIds gets those deleted.</summary>
+    /// <summary>Deletes each department of the comma list deptIds (numbers or ids) that can be deleted; deletedIds gets those deleted.</summary>
     public bool Delete_n(string deptIds, ref string deletedIds)
     {
         deletedIds = "";

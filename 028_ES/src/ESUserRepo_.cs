@@ -322,15 +322,7 @@ public partial class ESUserRepo : BOSet
                 // checked.
                 s = Add(false, addTables, true);
                 ESLogItem lm = new ESLogItem(GetErrMsg(1103), GetErrMsg(1137, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
-                // ESSystem keeps its log in ES_SysLog, as for an update below.
-                if (m_oDba.db == "ESSystem")
-                {
-                    ESSysLogRepo log0 = new ESSysLogRepo();
-                    log0.Connect(m_oConnState);
-                    log0.Add(lm);
-                }
-                else
-                    DBHelper.LogAction(lm,m_oDba,m_oConnState);
+                DBHelper.LogAction(lm,m_oDba,m_oConnState);
                 if (!s)
                 {
                     return false;

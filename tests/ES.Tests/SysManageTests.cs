@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Linq;
 using CLDBCommon;
 using CommonLib;
 using ES_Pub_Functions;
@@ -56,6 +57,12 @@ namespace ES_Tests
             Dictionary<int, CESType_DeptAddProp> byDept = repo.GetDeptsAddProp(parent.Id + "," + child.Id, settings);
             Assert.Equal("555-01", byDept[child.Id].List["Tel"]);
             Assert.False(byDept.ContainsKey(parent.Id));
+
+            // The pages delete a department by its number; one with sub-departments stays.
+            Assert.False(repo.Delete(parent.No));
+            Assert.True(repo.Delete(child.No), repo.ErrDescription);
+            Assert.True(repo.Delete(parent.No), repo.ErrDescription);
+            Assert.Null(repo.GetOne(parent.Id));
         }
 
         [Fact]
@@ -77,6 +84,10 @@ namespace ES_Tests
             IDBAccessor app = db.Dba();
             Assert.Equal(d.No, app.ExecQuery("select DeptNo from ES_Dept where DeptId = " + d.Id).get_fieldsText(0, ""));
             Assert.Equal(1, app.ExecQuery("select count(*) from ES_User where LinkId = " + u.Id + " and DeptId = " + d.Id).get_fieldsInt(0, 0));
+
+            Assert.True(users.DeleteGlobalUser(u.Id), users.ErrDescription);
+            Assert.True(users.SyncGlobalUserDel(u), users.ErrDescription);
+            Assert.Equal(0, db.Dba().ExecQuery("select count(*) from ES_User where LinkId = " + u.Id).get_fieldsInt(0, 0));
 
             Assert.True(global.SyncGlobalDeptDel(d), global.ErrDescription);
             Assert.Equal(0, db.Dba().ExecQuery("select count(*) from ES_Dept where DeptId = " + d.Id).get_fieldsInt(0, 0));
@@ -132,6 +143,7 @@ namespace ES_Tests
 
             Assert.Equal(CESEnum_UserRegState.passed, repo.GetOne(a.Id).RegState);
             Assert.Contains(b.Id, Ids(repo.GetUserLists(a.Id, d.Id.ToString(), "")));
+            Assert.Equal(new List<int> { a.Id, b.Id }, Ids(repo.GetRsInDepts(d.Id.ToString(), ref ordFlds, ref styFlds)).OrderBy(x => x).ToList());
         }
 
         private static List<int> Ids(IESRecordset rs)

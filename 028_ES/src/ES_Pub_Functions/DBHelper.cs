@@ -1056,6 +1056,15 @@ namespace ES_Pub_Functions
         /// <param name="opDesc">more than 100 chars</param>
         public static void LogAction(ESLogItem logItem, IDBAccessor dba, CESTypeConnState conn)
         {
+            // ESSystem has no ES_Log: its actions (on the global users …) go to its own log, ES_SysLog.
+            if (dba.db.Equals(CESDefine.ESSystem, StringComparison.OrdinalIgnoreCase))
+            {
+                ESSysLogRepo sysRepo = new ESSysLogRepo();
+                sysRepo.Connect(conn);
+                sysRepo.JoinTrans(dba);
+                sysRepo.Add(logItem);
+                return;
+            }
             ESLogRepo repo = new ESLogRepo();
             repo.Connect(conn);
             repo.JoinTrans(dba);
