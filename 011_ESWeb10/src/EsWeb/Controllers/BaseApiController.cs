@@ -1158,6 +1158,8 @@ namespace EsWeb.Controllers
             thisConn.m_stateForEsCore3.loginInfo.isAIUser = user.IsAIUser;
 
             thisConn.m_stateForEsCore3.loginInfo.chargeDeptId = user.ChargeDeptIds;
+            thisConn.m_stateForEsCore3.loginInfo.deptName = user.DeptName;
+            thisConn.m_stateForEsCore3.loginInfo.chargeUserName = user.Name;
 
             //2.10 loginType是web逻辑控制的关键变量
             thisConn.m_stateForEsCore3.loginInfo.loginType = applyinfo.loginType;
