@@ -45,6 +45,12 @@ public class ESDBField : BOItem
 		public bool NotNull;
 		public string PicType = "";
 		public string Expr = "";
+		/// <summary>How the designer shows the field, whether on mobile too, and the table and form a reference field points at.</summary>
+		public int DispType;
+		public bool DispInMobile;
+		public bool IsRef;
+		public int RefTableId;
+		public string RtId = "";
 		internal string Description = "";
 		internal string MatchPattern = "";
 		public bool IsPk;

@@ -1093,6 +1093,19 @@ public partial class ESUserRepo : BOSet
         return users;
     }
 
+    /// <summary>The designers (IsDesigner: designers and administrators), keyed as GetAll; userId, deptId and orgId are the user who asks. Null on an error.</summary>
+    public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
+    {
+        ESUsers all = GetAll();
+        if (all == null) return null;
+        ESUsers designers = new ESUsers();
+        foreach (ESUser u in all)
+        {
+            if (u.IsDesigner) designers.Add(u.Login.ToLower(), u, u.Id);
+        }
+        return designers;
+    }
+
     /// <summary>The ids, in this database, of the users linked to the global users in the comma list linkIds.</summary>
     public string GetUserIdsInApp(string linkIds)
     {

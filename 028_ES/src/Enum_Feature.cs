@@ -4,5 +4,7 @@
 /// </summary>
 public enum Enum_Feature
 {
-    JYSW = 5
+    APPSwitch = 4,
+    JYSW = 5,
+    FSThirdPartyApp = 6
 }

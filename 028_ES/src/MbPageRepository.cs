@@ -374,6 +374,9 @@ public class MbRange
     private bool _ContainTitle;
     public bool ContainTitle { get { return _ContainTitle; } set { _ContainTitle = value; } }
 
+    /// <summary>Not 0 for a range the form leaves out.</summary>
+    public int Hide { get; set; }
+
     public MbRange()
     { }
 }

@@ -42,6 +42,14 @@ public class StdBase : BOItem
 
     public int RefByFldNum { get; internal set; }
 
+    /// <summary>The names the designer's lists read: BuiltIn, ClassFullName, and the creator as the designer.</summary>
+    public bool IsBuildIn { get { return BuiltIn; } }
+    public string ClassFullPath { get { return ClassFullName; } }
+    public int DesignerId { get { return CreUid; } }
+    public string DesignerName { get { return CreUName; } }
+    public string DesignerCode { get; set; }
+    public string Remark { get; set; }
+
     /// <summary>
     /// Marks the item as stored and keeps a snapshot of Id and Name in Id_0 and Name_0, so the
     /// values as stored stay available after Id or Name is changed.
@@ -611,6 +619,11 @@ public class ESStd2dBarCode : StdBase
     public CESEnum_ErrorCorrectionLevel ErrorCorrectionLevel = CESEnum_ErrorCorrectionLevel.H;
 
     public string WebUrl = "";
+
+    /// <summary>The auto id the code's text takes and how many codes were applied for; OtherCanUpd is OtherCanDesign.</summary>
+    public string AutoIdText = "";
+    public int ApplyNum;
+    public bool OtherCanUpd { get { return OtherCanDesign; } }
 
     /// <summary>
     /// 包段

@@ -220,7 +220,7 @@ public partial class cESM : BaseDBOperator {
 	//  objIds  - 要取的对象内容,用逗号隔开
 	//  bTab    - 是否返回表
 	//返回：数据集
-	public IESRecordset getRefInfo(string objIds, bool bTab) {
+	public IESRecordset getRefInfo(string objIds, bool bTab = false) {
 		try {
 			this.ClearErr();
 			ESDataRef oCz = new ESDataRef();

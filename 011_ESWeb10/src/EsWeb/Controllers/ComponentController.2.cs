@@ -150,7 +150,7 @@ namespace EsWeb.Controllers
 
             dp.Ds.DsType = ds.DsType;
             if (dp.Ds.DsType == 0)
-                dp.ValSet.AddRange(valSet.Select(v => new CESType_StdValItem { ValueStr = v.Value, DispStr = v.DispStr }));
+                dp.ValSet.AddRange(valSet.Select(v => new CESType_StdValItem { Key = v.Value, Val = v.DispStr }));
             else
             {
                 dp.VFldId = vFldId;
@@ -251,7 +251,7 @@ namespace EsWeb.Controllers
 
             dp.Ds.DsType = ds.DsType;
             if (dp.Ds.DsType == 0)
-                dp.ValSet.AddRange(valSet.Select(v => new CESType_StdValItem { ValueStr = v.Value, DispStr = v.DispStr }));
+                dp.ValSet.AddRange(valSet.Select(v => new CESType_StdValItem { Key = v.Value, Val = v.DispStr }));
             else
             {
                 dp.VFldId = vFldId;

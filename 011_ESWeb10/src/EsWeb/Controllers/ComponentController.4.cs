@@ -144,9 +144,9 @@ namespace EsWeb.Controllers
                             Name = bo.Name,
                             DefineType = bo.DefineType,
                             ClassId = bo.ClassId,
-                            ClassName = bo.ClassName,
-                            CreateTime = bo.CreateTime,
-                            ModifyTime = bo.ModifyTime,
+                            ClassName = bo.ClassFullName,
+                            CreateTime = bo.CreTime,
+                            ModifyTime = bo.UpdTime,
                             BaseTables = bo.BaseTables,
                             Select = bo.SelectStmt,
                             Filter = bo.Filter,
@@ -262,7 +262,7 @@ namespace EsWeb.Controllers
                           },
             };
 
-            var home = GetHome();
+            var home = CacheHelper.GetESHome(st);
             return Api(new
             {
                 ViewCond = viewCond,
@@ -306,13 +306,13 @@ namespace EsWeb.Controllers
                 {
                     if (!string.IsNullOrEmpty(f.Name_0) && bo.Fields.ContainsKey(f.Name_0))    // 只修改
                     {
-                        newFlds.Add(bo.Fields[f.Name_0]);
-                        newFlds[f.Name_0].Expr = f.Expr;
-                        newFlds[f.Name_0].Name = f.Name;
-                        newFlds[f.Name_0].RealName = f.Name;
-                        newFlds[f.Name_0].BaseType = (CESEnum_BaseType)f.BaseType;
-                        newFlds[f.Name_0].DataFormat = f.Fmt==null?"":f.Fmt.ToXmlString();
-                        newFlds[f.Name_0].No = no++;
+                        newFlds.Add(bo.Fields.Item(f.Name_0));
+                        newFlds.Item(f.Name_0).Expr = f.Expr;
+                        newFlds.Item(f.Name_0).Name = f.Name;
+                        newFlds.Item(f.Name_0).RealName = f.Name;
+                        newFlds.Item(f.Name_0).BaseType = (CESEnum_BaseType)f.BaseType;
+                        newFlds.Item(f.Name_0).DataFormat = f.Fmt==null?"":f.Fmt.ToXmlString();
+                        newFlds.Item(f.Name_0).No = no++;
                     }
                     else  // ADD
                     {
@@ -602,14 +602,14 @@ namespace EsWeb.Controllers
             var temp = from nat in natTbls
                        join 
                        cic in cicTbls
-                           on new { nat.Id, nat.Name }
-                           equals new { cic.Id, cic.Name }
+                           on nat.Name
+                           equals cic.Name
                            into xxx
                        from cic in xxx.DefaultIfEmpty()
                        select new
                        {
                            ClusterId = cic == null ? 0 : cic.ClusterId,
-                           Id = nat.Id,
+                           Id = cic == null ? 0 : cic.Id,
                            Name = nat.Name,
                            Desc = cic == null ? "" : cic.Description,
                            Mst = cic == null ? false : true,

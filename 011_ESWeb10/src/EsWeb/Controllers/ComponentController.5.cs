@@ -32,11 +32,11 @@ namespace EsWeb.Controllers
             List<DsFldParam> flds = (from c in DdCols
                                             select new DsFldParam
                                             {
-                                                ColumnName = c.Name,
-                                                MapType    = c.MapType,
+                                                ColumnName = c.columnName,
+                                                MapType    = c.mapType,
                                                 Length     = c.Length,
-                                                Nullable   = c.Nullable,
-                                                BaseType   = c.BaseType
+                                                Nullable   = c.nullable,
+                                                BaseType   = c.baseType
                                             }).ToList();
 
             ESUsers         allDrs   = _GetAllDesigners();
@@ -136,13 +136,13 @@ namespace EsWeb.Controllers
                 f.PicType = fld.FldPicType;
                 // Text columns keep their length only up to 32767. Longer ones keep the old
                 // length, and an ntext column becomes long text. For example, a varchar(100) gets
-                // L = 100, and an ntext column reporting 1073741823 becomes dbtLongText.
-                if (f.BaseType== cDynDSField.dbtText)
+                // L = 100, and an ntext column reporting 1073741823 becomes long text.
+                if (f.BaseType== CESEnum_BaseType.esBaseTypeString)
                 {
                     if (fld.Length <= 32767)
                         f.L = fld.Length;
                     else if ( f.InnerType.ToLower() == "ntext")
-                        f.BaseType = cDynDSField.dbtLongText;
+                        f.BaseType = CESEnum_BaseType.esBaseTypeNText;
                 }
             }
 
@@ -198,11 +198,11 @@ namespace EsWeb.Controllers
                 List<DsFldParam> flds = (from c in DdCols
                                          select new DsFldParam
                                          {
-                                             ColumnName = c.Name,
-                                             MapType = c.MapType,
+                                             ColumnName = c.columnName,
+                                             MapType = c.mapType,
                                              Length = c.Length,
-                                             Nullable = c.Nullable,
-                                             BaseType = c.BaseType
+                                             Nullable = c.nullable,
+                                             BaseType = c.baseType
                                          }).ToList();
 
                 ESDBTable dtbl = tbl.TblId == 0 ? new ESDBTable() : tblRepo.GetOne(tbl.TblId);
@@ -240,12 +240,12 @@ namespace EsWeb.Controllers
                     f.NotNull = fld.Nullable;
                     f.BaseType = fld.BaseType;
                     f.PicType = fld.FldPicType;
-                    if (f.BaseType == cDynDSField.dbtText)
+                    if (f.BaseType == CESEnum_BaseType.esBaseTypeString)
                     {
                         if (fld.Length <= 32767)
                             f.L = fld.Length;
                         else if (f.InnerType.ToLower() == "ntext")
-                            f.BaseType = cDynDSField.dbtLongText;
+                            f.BaseType = CESEnum_BaseType.esBaseTypeNText;
                     }
                 }
 

@@ -106,7 +106,7 @@ namespace EsWeb.Controllers
             {
                 mapName = map.MapName,
                 mapId = map.MapId,
-                nodes = map.Nodes.Select((n) => new MapNodeParam(n)),
+                nodes = map.Nodes.Select((n) => MapNodeParam.FromESMapNode(n)),
                 res
             };
 
@@ -114,11 +114,11 @@ namespace EsWeb.Controllers
             //判断是否有保存权限
             bool hasAuth = (id == 0);     //如果是新建的引导图数据，直接允许保存
             //当前用户在设计者列表中，允许保存；
-            if (map.BaseObj.DesignAcl.Exists((a) => a.DesignerId == st.loginInfo.user)) hasAuth = true;
+            if (map.BaseObj.DesignAcl.Exists((a) => a.DesignerId == st.loginInfo.userId)) hasAuth = true;
 
             //不允许保存的引导图，不返回角色授权信息；
             if (!hasAuth && !st.loginInfo.isAuthAdmin) return Api(data);
-            var auths = map.BaseObj.Acl.AsEnumerable().Select((u) => new { act = u.AuthAct, id = u.RoleId });
+            var auths = map.BaseObj.Acl.AsEnumerable().Select((u) => new { act = u.AuthBy, id = u.RoleId });
             if (!hasAuth)
                 return Api(Util.Mixin(data, new { auths }));
 
@@ -126,7 +126,7 @@ namespace EsWeb.Controllers
             var designerList = designers.Select((d) => new
             {
                 did = d.Id,
-                desname = (!string.IsNullOrEmpty(d.UserFullName)) ? d.UserFullName + " (" + d.Id + ")" : "",
+                desname = (!string.IsNullOrEmpty(d.Name)) ? d.Name + " (" + d.Id + ")" : "",
                 dgn = map.BaseObj.DesignAcl.Exists((a) => a.DesignerId == d.Id)
             });
 
@@ -237,6 +237,12 @@ namespace EsWeb.Controllers
             return Api(map);
         }
 
+        /// <summary>Whether the user may design obj: an authority administrator, or one of its designers.</summary>
+        private bool HasDgnAuth(cBO obj)
+        {
+            return st.loginInfo.isAuthAdmin || obj.DesignAcl.Exists((a) => a.DesignerId == st.loginInfo.userId);
+        }
+
         /// <summary>
         /// 删除引导图
         /// </summary>
@@ -247,7 +253,7 @@ namespace EsWeb.Controllers
             var map = rep.GetOne(id);
             if (map == null) EchoError(rep);
 
-            if (!HasDgnAuth(map.BaseObj)) EchoError(-3);
+            if (!HasDgnAuth(map.BaseObj)) EchoError(-3, "");
 
             if (!rep.Delete(id)) EchoError(rep);
             return Api();
@@ -354,7 +360,7 @@ namespace EsWeb.Controllers
             var dbFieldRep = new ESDBFieldRepo();
             dbFieldRep.Connect(st);
             var fields = dbFieldRep.GetAllSimple(id);
-            var fieldList = fields.Where(f => f.IsPhyFld).Select(f => new { id = f.Id, name = f.Fn });
+            var fieldList = fields.Where(f => !f.IsVirtual).Select(f => new { id = f.Id, name = f.Fn });
 
             return Api(new { idxes, fields = fieldList });
         }

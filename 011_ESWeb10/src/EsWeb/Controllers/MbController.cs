@@ -20,6 +20,9 @@ namespace EsWeb.Controllers
     [Auth]
     public class MbController : BaseApiController
     {
+        /// <summary>The login page's news when the system settings name none (ObmeNix's default).</summary>
+        private const string cstNewsUrl = "http://www.dormero.com/chinese/mindex3.htm";
+
         #region 工作和待办
         /// <summary>
         /// 工作数量统计

@@ -111,9 +111,8 @@ namespace EsWeb.Controllers
                     {
                         if (rt.SpecialBaseType == CESEnum_SpecialBaseType.addr || rt.SpecialBaseType == CESEnum_SpecialBaseType.location)
                         {
-                            // The value is taken as a location ID. A value that is not an integer
-                            // throws here instead of leaving the position empty.
-                            var loc = locations.FirstOrDefault(x => x.ID == Convert.ToInt32(v));
+                            // The location recorded for this field in this row of the case.
+                            var loc = locations.FirstOrDefault(x => x.RtfId == ri.RtfId && x.RowIndex == idx);
                             if (loc != null)
                             {
                                 position = new Position(loc.Latitude, loc.Longitude);

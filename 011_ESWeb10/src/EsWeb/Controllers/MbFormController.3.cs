@@ -52,7 +52,7 @@ namespace EsWeb.Controllers
                 // A range not bound to a tab (TabId <= 0) with at least one visible item is added
                 // as a plain detail range. Because rng.TabId may be filled in below, the same
                 // range can also be added a second time as a table range.
-                if (rng.TabId <= 0 && rng.Items.Exists(_p => _p.Hide == 0))//不因tab显示掉的范围，把范围内不隐藏的项目加入到RangeItem对象
+                if (rng.TabId <= 0 && rng.Items.Exists(_p => _p.Hidden == 0))//不因tab显示掉的范围，把范围内不隐藏的项目加入到RangeItem对象
                 {
                     listItems = InitRangeItems(rng.Items, null, null, fm, triggers, chartRepo, newCase);//不因tab显示掉的范围里的项必然没有隐藏掉的，所以没有null的实体表T_RT_List   
                     rtn.Add(new Range
@@ -97,18 +97,18 @@ namespace EsWeb.Controllers
                     // A range without a tab borrows the tab id of its first field whose case field
                     // is visible. This assignment mutates the MbRange passed in, so later steps
                     // and any caller reusing the list see the borrowed id.
-                    rng.TabId = rng.Items.Where(_i => _i.T_CaseFlds != null && _i.T_CaseFlds.Hide == 0).Select(_i => _i.T_CaseFlds.Tabid).FirstOrDefault();
+                    rng.TabId = rng.Items.Where(_i => _i.ShowType == Enum_MbInventoryItemAdvShowType.isField && _i.Hidden == 0).Select(_i => _i.RttId).FirstOrDefault();
                 }
 
                 // Still no tab and no visible case field. Such a range can only become a plain
                 // detail range, or be skipped when it has no items at all.
-                if (rng.TabId == 0 && !rng.Items.Exists(_p => _p.Hide == 0 && _p.T_CaseFlds != null && _p.T_CaseFlds.Hide == 0))
+                if (rng.TabId == 0 && !rng.Items.Exists(_p => _p.Hidden == 0 && _p.ShowType == Enum_MbInventoryItemAdvShowType.isField))
                 {
                     if (rng.Items.Count == 0) continue;
-                    // This path is taken only when every visible item has a non-empty FldFormat.
+                    // This path is taken only when no visible item is bound to a field.
                     // Items are built with no table, no chart repository and newCase false, and
                     // the loop moves to the next range.
-                    if (!rng.Items.Exists(_p => _p.Hide == 0 && string.IsNullOrEmpty(_p.FldFormat)))
+                    if (!rng.Items.Exists(_p => _p.Hidden == 0 && _p.ShowType == Enum_MbInventoryItemAdvShowType.isField))
                     {
                         detailItems = InitRangeItems(rng.Items, null, null, fm, triggers, null, false, 0, false);
                         rtn.Add(new Range
@@ -195,9 +195,7 @@ namespace EsWeb.Controllers
                         }
                         if (tab.Style != CESEnum_TabStyle.byCol) //非全列详细式视图模式，没有详细编辑，但仍检查是否有嵌入图
                         {
-                            // This reads T_CaseFlds of every item without a null guard, whereas
-                            // the filters above check it for null.
-                            if (rng.Items.FirstOrDefault(_i => _i.T_CaseFlds.CtrType == CESEnum_ViewFldType.ViCHART) != null)//处理嵌入图项目
+                            if (rng.Items.FirstOrDefault(_i => _i.ShowType == Enum_MbInventoryItemAdvShowType.isChart) != null)//处理嵌入图项目
                             {
                                 itemsInEmptyDetail = InitRangeItems(rng.Items, ft, tab, fm, triggers, chartRepo, newCase, 0, true);
                             }
@@ -216,14 +214,14 @@ namespace EsWeb.Controllers
                                     // the page with large runs of blank space; once the cells are
                                     // empty it renders normally.
                                     var arrV = fm.WebBook.m_oXlBookData.cells;
-                                    var embedCharItems = rng.Items.Where(r => r.Hide == 0 && r.RttFld.CtrType == CESEnum_ViewFldType.ViCHART);
+                                    var embedCharItems = rng.Items.Where(r => r.Hidden == 0 && r.ShowType == Enum_MbInventoryItemAdvShowType.isChart);
                                     for (var sh = 0; sh < arrV.Count; sh++)
                                     {
                                         for (var r = 0;  r < arrV[sh].Count; r++)
                                         {
                                             for (var c = 0; c < arrV[sh][r].Count; c++)
                                             {
-                                                if(arrV[sh][r][c].fid != "" && embedCharItems.FirstOrDefault(i => arrV[sh][r][c].fid == i.RttFld.RtfId.ToString(CultureInfo.InvariantCulture)) != null)
+                                                if(arrV[sh][r][c].fid != "" && embedCharItems.FirstOrDefault(i => arrV[sh][r][c].fid == i.RtfId.ToString(CultureInfo.InvariantCulture)) != null)
                                                 {
                                                     arrV[sh][r][c].v = "";
                                                     arrV[sh][r][c].txt = "";
@@ -258,7 +256,7 @@ namespace EsWeb.Controllers
                                     var ttf = tableList.FindFld(rng.ListTitleFldId);
                                     table_name = ttf != null ? ttf.Name : ""; //T_RT_List
                                 }
-                                if (rng.Items.FirstOrDefault(_i => _i.T_CaseFlds.CtrType == CESEnum_ViewFldType.ViCHART) != null)//处理嵌入图项目
+                                if (rng.Items.FirstOrDefault(_i => _i.ShowType == Enum_MbInventoryItemAdvShowType.isChart) != null)//处理嵌入图项目
                                 {
                                     listItems = InitRangeItems(rng.Items, ft, tab, fm, triggers, chartRepo, newCase, 0, false, null, locs);
                                 }
@@ -267,11 +265,11 @@ namespace EsWeb.Controllers
                         // Delete is offered only on a writable book that allows deleting details,
                         // and only when the range holds editable detail items.
                         var showDelete = !fm.WebBook.thisBook.IsReadOnly && fm.WebBook.thisBook.CanDeleteDetails;
-                        // This is true when the empty-detail items contain nothing except charts
-                        // and embedded documents, including when the list is empty. In that case
+                        // This is true when the empty-detail items contain nothing except charts,
+                        // including when the list is empty. In that case
                         // there is no editable detail, so delete is hidden and extension is turned
                         // off.
-                        var itemsInEmptyDetailCount = itemsInEmptyDetail.Where(r => r.CtrType != (int)CESEnum_ViewFldType.ViCHART && r.CtrType != (int)CESEnum_ViewFldType.ViEmbeddedDocument).Count() == 0;//详细式视图下，如果里面有 没有内容的时候
+                        var itemsInEmptyDetailCount = itemsInEmptyDetail.Where(r => r.typ != Enum_MbInventoryItemAdvShowType.isChart).Count() == 0;//详细式视图下，如果里面有 没有内容的时候
                         if (showDelete)
                         {
                             showDelete = !itemsInEmptyDetailCount;
@@ -302,7 +300,7 @@ namespace EsWeb.Controllers
                             name = (string.IsNullOrWhiteSpace(rng.RangeTitle) ? (tab == null ? "" : tab.Name) : rng.RangeTitle),
                             partLayout = FromLayoutUtils.GetPartLayout(rng.FldTitlePos),
                             recLayout = rng.RecLayout,
-                            rttId = rng.Items.Where(r => r.RtfId > 0 && r.T_CaseFlds.Hide == 0).Select(r => r.T_CaseFlds.Rttid).FirstOrDefault(),
+                            rttId = rng.Items.Where(r => r.RtfId > 0 && r.Hidden == 0).Select(r => r.RttId).FirstOrDefault(),
                             sty = (int)tab.Style,
                             items = listItems.Count > 0 ? (object)listItems : tab.Style != CESEnum_TabStyle.byCol ? (object)gridItems : detailItems,
                             itemsInGrid = itemsInGrid,

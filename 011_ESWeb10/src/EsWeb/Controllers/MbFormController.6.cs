@@ -245,12 +245,12 @@ namespace EsWeb.Controllers
                         select new
                         {
                             key = key,
-                            data = from d in flds[key]
+                            data = from d in new[] { key }
                                    select new
                                    {
-                                       dispKey = d.dispKey,
-                                       rc = d.rc,
-                                       desc = d.desc
+                                       dispKey = flds[d],
+                                       rc = d,
+                                       desc = flds[d]
                                    }
                         };
             }
@@ -263,8 +263,7 @@ namespace EsWeb.Controllers
                 // The row ids are joined as one comma string; an empty table gives an empty string
                 // here.
                 var locs = repo.GetLocations(string.Join(",", locPks), inventoryList.LocFldId);
-                // X is sent as lat and Y as lng.
-                locations = locs.ToDictionary(p => p.Key, p => new { lat = p.Value.X, lng = p.Value.Y });
+                locations = locs.ToDictionary(p => p.Key, p => new { lat = p.Value.Latitude, lng = p.Value.Longitude });
             }
                 
             return new
@@ -425,7 +424,7 @@ namespace EsWeb.Controllers
                         // A non-text code field that shows its codes sends only its definition
                         // with no values. A code field shown by list name falls through to the
                         // distinct-value query below.
-                        if (!sf.UseListNameInsteadCode)
+                        if (!sf.IsReturnText)
                         {
                             // 枚举字段
                             data.Add(new

@@ -37,7 +37,7 @@ namespace EsWeb.Controllers
             MbChartRepository chartReponse = new MbChartRepository(st);
             foreach (MbRange range in ms.RangeList)
             {
-                foreach (MbRangeItem item in range.Items.Where(i=>i.ItemType == EnumRangeItemType.Chart && i.ChartId >0))
+                foreach (MbRangeItem item in range.Items.Where(i=>i.ShowType == Enum_MbInventoryItemAdvShowType.isChart && i.ChartId >0))
                 {
                     MbChart chart = chartReponse.GetOne(item.ChartId);
                     foreach (MbChartItem sItem in chart.Items)
@@ -123,7 +123,7 @@ namespace EsWeb.Controllers
         {
             foreach (MbRange range in list)
             {
-                if (range.Items.Where(i => i.ItemType == EnumRangeItemType.Chart).Count() > 0)
+                if (range.Items.Where(i => i.ShowType == Enum_MbInventoryItemAdvShowType.isChart).Count() > 0)
                 {
                     return true;
                 }
@@ -373,7 +373,7 @@ namespace EsWeb.Controllers
 
                 try
                 {
-                    if (!fm.NewCase(isNew: true, hasTransData: false, tk: "", lastKK: "", copyRtfData: oldFm, userTmp: userTmp))
+                    if (!fm.NewCase(addRecent: true, hasTransData: false, tk: "", lastKK: "", copyFm: oldFm, userTmpAcl: userTmp))
                     {
                         CloseForm(lastKK);
                         return Api(fm.ErrInfo.ErrNumber, fm.ErrInfo.ErrDescription);
@@ -387,7 +387,7 @@ namespace EsWeb.Controllers
             }
             else
             {
-                if (!fm.NewCase(isNew: true, hasTransData: hasTransData == 1, tk: tk, lastKK: lastKK, userTmp: userTmp))
+                if (!fm.NewCase(addRecent: true, hasTransData: hasTransData == 1, tk: tk, lastKK: lastKK, userTmpAcl: userTmp))
                 {
                     CloseForm(lastKK);
                     return Api(fm.ErrInfo.ErrNumber, fm.ErrInfo.ErrDescription);
@@ -548,17 +548,17 @@ namespace EsWeb.Controllers
             {
                 if (scena.ShowType == Enum_ScenarioShowType.tab)
                 {
-                    p.Add(new Page { title = "simple", parts = scena.RangeList.Select(r => r.Id.ToString()).ToList() });
+                    p.Add(new Page { title = "simple", parts = scena.RangeList.Select(r => r.RangeId.ToString()).ToList() });
                 }
                 else
                 {
-                    p.AddRange(scena.RangeList.Select(r => new Page { title = r.Id.ToString() }));
+                    p.AddRange(scena.RangeList.Select(r => new Page { title = r.RangeId.ToString() }));
                 }
 
                 return p;
             }
 
-            p.AddRange(scena.PageList.Select(page => new Page { title = page.Title, parts = page.RangeIdList }));
+            p.AddRange(scena.PageList.Select(page => new Page { title = page.PageTitle, parts = scena.RangeList.Where(r => r.PageId == page.PageId).Select(r => r.RangeId.ToString()).ToList() }));
 
             return p;
         }

@@ -409,6 +409,12 @@ namespace EsWeb.Models
         }
 
 
+        /// <summary>The table of the field keyed "rttId.rtfId", as the form's items are.</summary>
+        public string GetRtfTableOfKey(string key)
+        {
+            return MbFormData.GetTableNameByRttId(int.Parse(key.Split('.')[0]));
+        }
+
         /// <summary>
         /// 保存工作箱
         /// </summary>

@@ -70,5 +70,8 @@ namespace EsWeb.Models
     {
         public string Val { get; set; }
         public int Id { get; set; }
+        /// <summary>A static dropdown's row as the designer posts it: the value kept and the text shown.</summary>
+        public string Value { get; set; }
+        public string DispStr { get; set; }
     }
 }

@@ -628,6 +628,26 @@ namespace EsWeb.Models
             return roots;
         }
 
+        /// <summary>A tree standard's value set as its tree of items (Id = Key, Name = Val, Parent = Fkey).</summary>
+        public static List<StdTreeItemParam> MakeTree(ES.ESStdValSet valSet)
+        {
+            var nodes = valSet.Select(v => new StdTreeItemParam { Id = v.Key, Name = v.Val, Parent = v.Fkey, Children = new List<StdTreeItemParam>() }).ToList();
+            var byId = nodes.GroupBy(x => x.Id).ToDictionary(g => g.Key, g => g.First());
+            var roots = new List<StdTreeItemParam>();
+            foreach (var n in nodes)
+            {
+                if (!string.IsNullOrEmpty(n.Parent) && n.Parent != n.Id && byId.TryGetValue(n.Parent, out var p)) p.Children.Add(n);
+                else roots.Add(n);
+            }
+            return roots;
+        }
+
+        /// <summary>The tree standard treeId as CreateLocalData wrote it to the local table Tree_&lt;id&gt; (k, v, fk), as a tree.</summary>
+        public static List<object> CreateTreeFromLocal(IDBAccessor localDba, int treeId)
+        {
+            return localDba.SelectTable("Tree_" + treeId, "k,v,fk").ToDataTable().MakeTree("k", "v", "fk");
+        }
+
         /// <summary>The first sheet (or the named one) of a workbook as a table; the first row names the columns when header.</summary>
         public static DataTable ExcelToDataTable(string path, string sheetName = null, bool header = true)
         {

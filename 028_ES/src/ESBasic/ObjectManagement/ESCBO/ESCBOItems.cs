@@ -89,6 +89,13 @@ namespace ESBasic.ObjectManagement.ESCBO
             set { this.otherCanUpd = value; }
         }
 
+        /// <summary>The names the designer's lists read, as StdBase has them.</summary>
+        public CESEnum_StdType StdType { get { return CESEnum_StdType.stdAutoId; } }
+        public bool IsBuildIn { get; set; }
+        public int DesignerId { get { return CreUid; } }
+        public string DesignerName { get { return CreUName; } }
+        public string Remark { get; set; }
+
 
         public int PartNum
         {
