@@ -380,6 +380,9 @@ public class ESDBTable : cPureDt
 {
     public string MapByRtIds = "";    // 用于显示哪些规范的图层使用了它。
     public string MapByRtNames = "";
+    /// <summary>The cluster and the description the data-source table list shows.</summary>
+    public int ClusterId;
+    public string Description = "";
     public ESDBTable()
         : base()
     {

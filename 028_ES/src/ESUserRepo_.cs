@@ -1093,17 +1093,25 @@ public partial class ESUserRepo : BOSet
         return users;
     }
 
-    /// <summary>The designers (IsDesigner: designers and administrators), keyed as GetAll; userId, deptId and orgId are the user who asks. Null on an error.</summary>
+    /// <summary>The designers (and administrators) that the user userId works with: those of the user's organisation
+    /// orgId (every one when orgId is 0), the user included; null on an error.</summary>
     public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
     {
-        ESUsers all = GetAll();
-        if (all == null) return null;
-        ESUsers designers = new ESUsers();
-        foreach (ESUser u in all)
+        ClearValuesAndFilter();
+        if (!GetList(true, false, "", true))
         {
-            if (u.IsDesigner) designers.Add(u.Login.ToLower(), u, u.Id);
+            return null;
         }
-        return designers;
+        ESUsers users = new ESUsers();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            ESUser u = getBoClone(i, true);
+            if ((u.IsDesigner || u.Id == userId) && (orgId == 0 || u.OrgId == orgId))
+            {
+                users.Add(u.Login.ToLower(), u, u.Id);
+            }
+        }
+        return users;
     }
 
     /// <summary>The ids, in this database, of the users linked to the global users in the comma list linkIds.</summary>

@@ -360,7 +360,7 @@ namespace EsWeb.Controllers
             var dbFieldRep = new ESDBFieldRepo();
             dbFieldRep.Connect(st);
             var fields = dbFieldRep.GetAllSimple(id);
-            var fieldList = fields.Where(f => !f.IsVirtual).Select(f => new { id = f.Id, name = f.Fn });
+            var fieldList = fields.Where(f => !f.IsVirtual).Select(f => new { id = f.Id, name = f.Name });
 
             return Api(new { idxes, fields = fieldList });
         }
