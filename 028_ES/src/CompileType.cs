@@ -161,6 +161,8 @@ public enum CESEnum_BaseType : int {
     esbYes = esBaseTypeNum,
     // The spellings of MiviBex.BLL.
     BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
+    // The spellings of the web's forms (ESEnum_DataType).
+    Tm = esBaseTypeDate, Txt = esBaseTypeString,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -949,6 +951,21 @@ public enum CESEnum_SysFld : int {
     sysChanged = 5,
     sysRtId = 6,
     sysCreTime = 7,
+}
+/// <summary>
+/// The system role of a template field: the bill number and its parts, the bill sequence, the entry id, the ID and
+/// SecId; none for an ordinary field.
+/// </summary>
+public enum CESEnum_SysField : int {
+    none = 0,
+    BillNo = 1,
+    BillNoPartA = 2,
+    BillNoPartB = 3,
+    BillNoPartC = 4,
+    BillSeqNo = 5,
+    EntryId = 6,
+    ID = 7,
+    SecId = 8,
 }
 public enum CESEnum_SysFld_WebApi : int {
     sysUpdTime = 0,
