@@ -112,6 +112,8 @@ public enum CESEnum_BannerBuiltInId : int {
     NFS = 5,
     DocManage = 6,
     BI = 7,
+    View = RepCaseData, // the designer's names: the case data banner and the document query banner
+    DmQuery = DocManage,
 }
 public enum CESEnum_BaseType : int {
     esBaseTypeNum = 1,

@@ -487,6 +487,14 @@ public class cESBannerRepo : cBORepo
         return banner;
     }
 
+    /// <summary>The names, in lower case, of banner bannerId's designers, whose objects the banner may offer to userId; null on an error.</summary>
+    public List<string> GetDsUnameEnableAuths(int userId, int bannerId)
+    {
+        cESBanner banner = GetOne(bannerId);
+        if (banner == null) return null;
+        return banner.BaseObj.DesignAcl.Select(a => a.DesignerName.ToLower()).ToList();
+    }
+
 
     #region 动态Banner的菜单
     /// <summary>

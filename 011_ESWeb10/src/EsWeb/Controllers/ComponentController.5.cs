@@ -285,7 +285,7 @@ namespace EsWeb.Controllers
                                             OpType = 1,
                                             ObjTypes  = "5"
                                         });
-            var pls      = (from pl in PLs  select new NameValueParam<string, int> {Name=pl.Name, Value=pl.Id}  ).ToList();
+            var pls      = (from pl in PLs  select new NameValueParam<string, int> {Name=pl.Name, Value=pl.ObjId}  ).ToList();
 
             // Banner and object lists are read once and reused for every banner below.
             cESBanners bs = bRepo.GetAll(2, UserId);
@@ -303,11 +303,11 @@ namespace EsWeb.Controllers
                 {
                     var xjfs = dmf.GetAll((int)CESEnum_DmFolderTypes.Search);
                     if (xjfs == null) EchoError(dmf.ErrNumber, dmf.ErrDescription);
-                    objPara.Add(banner.BannerId, (from j in xjfs select new NameValueParam<string, int> { Name = j.Name, Value = j.Id }).ToList());
+                    objPara.Add(banner.BannerId, (from j in xjfs select new NameValueParam<string, int> { Name = j.FolderName, Value = j.FolderId }).ToList());
                 }
                 if (banner.BannerId == (int)BannerId.View )
                 {
-                    objPara.Add(banner.BannerId, (from o in opts select new { name = o.Name, icon = o.IconCls, objType = o.Type, objClass = o.CLSID }).ToList());
+                    objPara.Add(banner.BannerId, (from o in opts select new { name = o.Name, icon = o.LogoPath, objType = o.ObjType, objClass = o.ClassId }).ToList());
                 }
                 if (!banner.BuiltIn)
                 {
@@ -315,7 +315,7 @@ namespace EsWeb.Controllers
                     var uids = bRepo.GetDsUnameEnableAuths(UserId,banner.BannerId);
                     // Dictionary.Add throws if a banner id is added twice, for example a
                     // non-built-in banner that matches DmQuery or View.
-                    objPara.Add(banner.BannerId, (from o in opts where uids.Contains(o.OwnerID.ToLower()) select new { name = o.Name, icon = o.IconCls, objType = o.Type, objClass = o.CLSID }).ToList());
+                    objPara.Add(banner.BannerId, (from o in opts where uids.Contains((o.CreUName ?? "").ToLower()) select new { name = o.Name, icon = o.LogoPath, objType = o.ObjType, objClass = o.ClassId }).ToList());
                 }
             }
             var tmpClss = GetTmpClasses();
@@ -335,7 +335,7 @@ namespace EsWeb.Controllers
             // Authorised administrators see every map. Other callers see only maps tied to their
             // own user id.
             cBOs all = GetAllBOsForDesigner(-1, IsAuthAdmin ? 0: UserId, 0, CESEnum_objType.objMap);
-            var ret   = ( from m in all select new { value = m.Id, name = m.Name, obj =  m } );
+            var ret   = ( from m in all select new { value = m.ObjId, name = m.Name, obj =  m } );
             return Api( ret );
         }
     }

@@ -597,6 +597,25 @@ namespace EsWeb.Controllers {
 			return root.Children;
 		}
 
+		/// <summary>The objects of these types that the user may design (all when userId is 0), in the class classId (0: any).</summary>
+		protected cBOs GetAllBOsForDesigner(int opType, int userId, int classId, params CESEnum_objType[] objType)
+		{
+			cBORepo repo = new cBORepo();
+			repo.Connect(st);
+			cBOs list = repo.GetAllForDesigner(new CESType_FilterObj
+			{
+				OpType = opType,
+				ObjTypes = string.Join(",", objType.Select(t => ((int)t).ToString())),
+				UserId = userId,
+				rtClassId = classId
+			});
+			if (list == null)
+			{
+				EchoError(repo);
+			}
+			return list;
+		}
+
 		/// <summary>
 		/// 临时表（模板）的表定义：各表及（withFlds 时）其字段
 		/// </summary>
