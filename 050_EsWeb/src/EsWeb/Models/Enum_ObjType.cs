@@ -1,9 +1,9 @@
 namespace EsWeb.Models
 {
-    /// <summary>Object types of the menu items and objects that the mobile desk reads (CESType_ESMenuItem.ObjType, cBO.ObjType).</summary>
+    /// <summary>Object types the mobile desk reads: a plain entry of the user's menu (ES_v_UserMenu.objType 4, kept for an agent too), and the mobile menus a user is granted (cBO objMbMenu).</summary>
     public enum Enum_ObjType
     {
-        Menu = 9,
-        ESAuthority = 10
+        Menu = 4,
+        ESAuthority = 9
     }
 }
