@@ -1,10 +1,11 @@
 /// <summary>
 /// Edition levels of the login (CESTypeConnState.loginInfo.feature); features above JYSW are
-/// refused to editions at or below it, as the other edition gates (feature &lt;= 5) do.
+/// refused to editions at or below it, as the other edition gates (feature &lt;= 5) do. From APPSwitch the
+/// enterprise apps (WeChat, DingTalk) are served, from FSThirdPartyApp Feishu's too (as ESImQ sends to them).
 /// </summary>
 public enum Enum_Feature
 {
-    APPSwitch = 4,
+    APPSwitch = 3,
     JYSW = 5,
-    FSThirdPartyApp = 6
+    FSThirdPartyApp = 7
 }
