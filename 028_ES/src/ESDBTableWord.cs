@@ -77,6 +77,15 @@ public class ESDBFieldWord : BOItem
 
     public string ListFillDesc = "";
 
+    // The field as the web's word forms read it: its code (the column), and a list filled from the user's
+    // information ("(F):id") as linked to the user's input. A default value, read-only flag and option filter are
+    // not kept by this version.
+    public string Code { get { return RealName; } }
+    public CESEnum_SysVar IsSysVar { get { return ListFill.StartsWith("(F)", StringComparison.OrdinalIgnoreCase) ? CESEnum_SysVar.LinkInput : CESEnum_SysVar.None; } }
+    public string DefaultValue = "";
+    public bool ReadOnly;
+    public string SValid = "";
+
     bool isPk_0 = false;
     public bool IsPk_0
     {

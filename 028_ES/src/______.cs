@@ -148,6 +148,18 @@ public class ESWordParam
     internal string fromXml = "";
     public string ListFill="";
     public string ListFillDesc="";
+
+    // The parameter as the web's word forms read it: its name, its list (StdId), its data type (ParamType 1, 2, 3:
+    // string, number, date), chosen from its list by the user or typed in, its list's filter as its range.
+    // Whether it is required and which system variable it takes are not kept by this version (ES_WordParam).
+    public string Name { get { return ParamName; } }
+    public int TmpLink { get { return StdId; } }
+    public ESDataType DType { get { return (ESDataType)ParamType; } }
+    public ESParamType PType { get { return StdId > 0 ? ESParamType.UserInput : ESParamType.UserDef; } }
+    public string Range { get { return ListFill; } }
+    public bool Required;
+    public int SysId;
+    public CESEnum_SysVar IsSysVar;
 }
 
 public class ESWordParams :BOList<ESWordParam>

@@ -207,6 +207,36 @@ public class cRepCaseRepo : BOSet
         return false;
     }
 
+    /// <summary>The prints of case rcId (ES_PrintLog), the latest first, each named after its workflow step; null, with the error set, on failure.</summary>
+    public List<cPrintLog> GetPrintLog(string rcId)
+    {
+        ClearErr();
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RcId", rcId);
+        using (IESRecordset rs = m_oDba.ExecQuery("select l.PrtId, l.PrnTime, t.TName from ES_PrintLog l left join ES_WfTask t on t.TId = l.TId where l.RcId = ? order by l.PrnTime desc", ps))
+        {
+            if (rs == null) { SetErr(m_oDba.errDescription); return null; }
+            var logs = new List<cPrintLog>();
+            for (; !rs.eof; rs.MoveNext())
+                logs.Add(new cPrintLog { PrtId = rs.get_fieldsInt("PrtId"), PrtName = rs.get_fieldsText("TName", ""), PrnTime = Convert.ToDateTime(rs.fields("PrnTime")) });
+            return logs;
+        }
+    }
+
+    /// <summary>Deletes the prints prtIds (a comma list of ES_PrintLog.PrtId).</summary>
+    public bool DelPrintLog(string prtIds)
+    {
+        ClearErr();
+        foreach (string id in (prtIds ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+        {
+            string sql = "delete from ES_PrintLog where PrtId = ?";
+            cESParams ps = new cESParams();
+            ps.SetInt(0, "PrtId", int.Parse(id));
+            if (!m_oDba.ExecSql(ref sql, ps)) { SetErr(m_oDba.errDescription); return false; }
+        }
+        return true;
+    }
+
     /// <summary>Whether the case may be printed again at step wftId: fewer prints there than its template's PrintTimes (0: no limit).</summary>
     public bool CheckPrintTimes(string rtId, string rcId, int wftId)
     {

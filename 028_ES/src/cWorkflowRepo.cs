@@ -510,6 +510,28 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The tasks of the workflow of rtId (those marked deleted left out) as "ACT:TName" entries joined by ",", and in
+    /// totalRec the number of work items that have been dealt in it.
+    /// </summary>
+    public string GetWfTasks(string rtId, ref int totalRec)
+    {
+        ClearErr();
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        string result = "";
+        foreach (cWfTask t in ReadTasks(where))
+        {
+            if (!t.IfDel)
+                Pubfunc.f_appItemToList("ACT:" + t.TName, ref result);
+        }
+        cESParams ps = new cESParams();
+        ps.SetText(0, "RtId", rtId);
+        IESRecordset rs = m_oDba.ExecQuery("select count(*) from ES_WorkItem w, ES_WfTask t where w.TId = t.TId and t.RtId = ?", ps);
+        totalRec = rs != null && !rs.eof ? Convert.ToInt32(rs.fields(0)) : 0;
+        return result;
+    }
+
+    /// <summary>
     /// The processes other than pId (every one with 0) as "PId:PName" entries joined by ";", e.g. "2:Leave;4:Expense".
     /// </summary>
     public string GetAllWfs(int pId)

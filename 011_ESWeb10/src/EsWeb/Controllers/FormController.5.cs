@@ -282,7 +282,7 @@ namespace EsWeb.Controllers
         public ApiResult GetInitTbls(string rtId)
         {
             var tbls = GetTabDefs(rtId, false, false, false, 0, false);
-            foreach (var tbl in tbls.Where(t => t.TypeId == TBL_TYPE_MAIN))
+            foreach (var tbl in tbls.Where(t => t.IsMain))
             {
                 tbl.IsMain = true;
             }
@@ -377,6 +377,7 @@ namespace EsWeb.Controllers
                 return Api(-1, "not match", new { fldMatch = false, fldList = new List<string> { fillerFld } });
             }
             var fldMatch = false;
+            string ColName(ESRtField f) => string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
             var notMatchFlds = new List<string>();
             foreach (var fld in tbl.Fields)
             {
@@ -420,7 +421,7 @@ namespace EsWeb.Controllers
             }
             if (tblId != mainId)
             {
-                notMatchFlds.AddRange(rels.Where(t => t.RefFldId == 0).Select(t => tbl.FieldArray[t.FldId].Alias));
+                notMatchFlds.AddRange(rels.Where(t => t.RefFldId == 0).Select(t => ColName(tbl.Fields[t.FldId])));
             }
             var isMatchSuccess = notMatchFlds.Count == 0;
             if (!fldMatch || !isMatchSuccess)
@@ -442,7 +443,7 @@ namespace EsWeb.Controllers
                     for (var i = dt.Rows.Count - 1; i >= 0; i--)
                     {
                         var row = dt.Rows[i];
-                        var rowRelFilter = string.Format(relFilter, rels.Select(t => t.OpId == 6 ? t.FldId.ToString() : row[tbl.FieldArray[(t.FldId - 1)]].ToString()).ToArray());
+                        var rowRelFilter = string.Format(relFilter, rels.Select(t => t.OpId == 6 ? t.FldId.ToString() : row[ColName(tbl.Fields[(t.FldId - 1)])].ToString()).ToArray());
                         if (parentDt.Select(rowRelFilter).Count() == 0)
                         {
                             dt.Rows.RemoveAt(i);
@@ -461,7 +462,7 @@ namespace EsWeb.Controllers
                     IEnumerable<string> u = pkFields.Where(t => t.IsPk).Select(t => t.Name);
                     foreach (DataRow r1 in dt.Rows)
                     {
-                        pkColVals = String.Join(", ", u.Select(field => r1[(int)tbl.FieldArray[field]]).ToArray());
+                        pkColVals = String.Join(", ", u.Select(field => r1[ColName(tbl.Fields.Item(field))]).ToArray());
                         if (allPkCols.Contains(pkColVals))
                             dupPkCols.Add(pkColVals);
                         else

@@ -489,7 +489,7 @@ namespace EsWeb.Controllers
                 // Data keys combine table id and style, e.g. table 7 with style 2 gives "T7|2".
                 string key = "T" + tab.Id+"|"+(int)tab.Style;
 
-                var fs = (from f in tab.Fields where f.IsInput == CESEnum_IsInput.Yes select f);
+                var fs = (from f in tab.Fields where !f.Locked select f);
 
                 foreach (ESRtField f in fs)
                 {

@@ -33,14 +33,14 @@ namespace EsWeb.Controllers
         {
             // flds comes from the table whose RtId matches the rule's source table; every column
             // in dt is then looked up in it by column name.
-            var flds = tabs.Where(x => x.RtId == rule.SrcTabId).Select(x => x.fields).FirstOrDefault();
-            var dataFlds = dt.Columns.Cast<DataColumn>().Select(x => new { name = x.ColumnName, fld = flds[x.ColumnName] });
+            var flds = tabs.Where(x => x.Id == rule.FillManner.RttIdDest).Select(x => x.Fields).FirstOrDefault();
+            var dataFlds = dt.Columns.Cast<DataColumn>().Select(x => new { name = x.ColumnName, fld = rule.FillManner.ContainsKey(x.ColumnName) ? flds.Item(x.ColumnName) : null });
             var picIds = new List<string>();
             foreach (DataRow row in dt.Rows)
             {
                 // Only fields with DataFormat 3 are scanned for picture ids, and only values
                 // shaped like "P" followed by digits (for example "P123") are collected.
-                foreach (var f in dataFlds.Where(x => x.fld.DataFormat == 3))
+                foreach (var f in dataFlds.Where(x => x.fld != null && x.fld.BaseType == CESEnum_BaseType.esBaseTypePic))
                 {
                     if (Regex.IsMatch(row[f.name].ToString(), @"^P\d+$"))
                         picIds.Add(row[f.name].ToString()); 
@@ -57,7 +57,7 @@ namespace EsWeb.Controllers
             var destRow = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
             // Only columns listed in the rule's destination fields are carried over; every other
             // column is dropped from the output.
-            foreach (var f in dataFlds.Where(x => rule.FillManner.DestFlds.ContainsKey(x.name)))
+            foreach (var f in dataFlds.Where(x => rule.FillManner.ContainsKey(x.name)))
             {
                 var lst = new ArrayList();
                 foreach (DataRow row in dt.Rows)
@@ -170,18 +170,18 @@ namespace EsWeb.Controllers
             
             var xmlopt = new XmlDataOption(xml);
 
-            var ret = tabs.Where(x => x.Defined).Select(x => new 
+            var ret = tabs.Where(x => x.Created).Select(x => new 
             {
-                x.RtId,
+                RtId = x.Id.ToString(),
                 Name = x.RtName,
-                RtFlds = x.fields.Values.Select(f => new
+                RtFlds = x.Fields.Select(f => new
                 {
-                    f.FldId,
+                    FldId = f.Id,
                     Name = f.Name, // 字段名
                     BaseType = f.BaseType,
-                    Hidden = xmlopt[x.RtId][f.Name] != DataOptionDefine.Visible,
+                    Hidden = (xmlopt[x.Id.ToString()]?[f.Id] ?? DataOptionDefine.Visible) != DataOptionDefine.Visible,
                 }),
-                Option = xmlopt[x.RtId],
+                Option = xmlopt[x.Id.ToString()],
             });
             return Api(new
             {
@@ -259,7 +259,6 @@ namespace EsWeb.Controllers
             var ret = prtnotes.Select(x => new PrintLogModel
             {
                 LogId = x.PrtId,
-                LogId_Link = Util.OperReport_PrintLog(x.PrtId.ToString()), // 报表打印日志
                 Name = x.PrtName,
                 Printer = x.Printer,
                 PrintPage = x.PrnIndex.ToString(),
@@ -298,7 +297,7 @@ namespace EsWeb.Controllers
             }
             // The log rows are turned into a page. The count comes from the repository, so the
             // page metadata reflects every matching row and not just the rows returned.
-            return Api(Util.ToDataTable(rs, null).MakeDataPage(page, size, recordCount, h => new List<string> { "RtName" }));
+            return Api(Util.ToDataTable(rs, null).MakeDataPage(page, size, recordCount, new List<string> { "RtName" }));
         }
 
         /// <summary>

@@ -1547,6 +1547,7 @@ create table if not exists ES_RepairDataStep (
 ;
 -- A case's prints, each at a workflow step (cRepCaseRepo.setPrintTime), which its template's PrintTimes limits.
 create table if not exists ES_PrintLog (
+    PrtId serial,
     RcId varchar(20),
     TId int,
     WiId varchar(20),
