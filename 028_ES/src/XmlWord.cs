@@ -1345,7 +1345,7 @@ public class XmlWord : IDisposable
     /// </summary>
     /// <param name="wd">数据，DataFormat为xml格式的自定义格式字符串</param>
     /// <returns></returns>
-    private string SetText(WordData wd)
+    public static string SetText(WordData wd)
     {
         object data = wd.Val;
         string retStr = data.ToString();
@@ -1416,7 +1416,7 @@ public class XmlWord : IDisposable
     /// <param name="str">数字型字符串</param>
     /// <param name="digits">小数位</param>
     /// <param name="thousand">是否区分千分位</param>
-    private void GetFormatedNumStr(ref string str, int digits, bool thousand)
+    private static void GetFormatedNumStr(ref string str, int digits, bool thousand)
     {
         if (!Pubfunc.IsNumeric(str)) { return; }
         string formatStr = "";
@@ -1436,7 +1436,7 @@ public class XmlWord : IDisposable
         str = double.Parse(str).ToString(formatStr);
     }
 
-    private string GetDate(object data, CESEnum_FontDateTimeType dateType)
+    private static string GetDate(object data, CESEnum_FontDateTimeType dateType)
     {
         string result = "";
 
@@ -1477,7 +1477,7 @@ public class XmlWord : IDisposable
         return result;
     }
 
-    private string GetEngMonth(int month)
+    private static string GetEngMonth(int month)
     {
         string result = "";
         switch (month)
@@ -1522,7 +1522,7 @@ public class XmlWord : IDisposable
         return result;
     }
 
-    private string GetTime(object data, CESEnum_FontTimeType timeType)
+    private static string GetTime(object data, CESEnum_FontTimeType timeType)
     {
         string result = "";
 

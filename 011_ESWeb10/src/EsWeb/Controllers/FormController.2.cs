@@ -422,38 +422,16 @@ namespace EsWeb.Controllers
                     Id = qry.Ds.DtId,
                     IsMain = true,
                     Flds = new List<FldDef>(
-                        qry.Flds.Where(f => f.bExport)
+                        qry.Flds.Where(f => !f.Hidden)
                         .Select(f =>
                         {
-                            string ctrlName = "";
-                            string ctrlId = "";
-
-                            //查询的下拉框没选编辑器，那就默认用输入框
-                            if (f.Ctrl != null)
-                            {
-                                ctrlName = f.CtrlName;
-                                ctrlId = f.Ctrl.CtrlId;
-                            }
-                            else
-                            {
-                                ctrlName = "Ctrl_029_01.ascx";
-                                ctrlId = cESCtrlRepo.SINGLE_LINE_TEXT;
-                            }
-
                             return new FldDef
                             {
                                 Id = f.FldId,
                                 Name = f.FldName,
-                                BizName = f.BizName,
-                                BizType = f.BizType,
-                                Type = (CESEnum_DBDataType)f.DataType,
+                                Type = (int)f.BaseType,
                                 Alias = f.Alias,
                                 IsGrp = f.IsGrp,
-                                Width = f.Width,
-                                LinkMask = f.LinkMask,
-                                CtrlId = ctrlId,
-                                CtrlName = ctrlName,
-                                CtrlPara = ctrlName == cESCtrlRepo.SINGLE_LINE_TEXT ? "" :f.Ctrl.GetPara(cESCtrlItem.QRY_LST)
                         };
                         }))
                 });
@@ -466,38 +444,16 @@ namespace EsWeb.Controllers
                             Name = t.Ds.DtName,
                             Id = t.Ds.DtId,
                             Flds = new List<FldDef>(
-                                t.Flds.Where(f => f.bExport)
+                                t.Flds.Where(f => !f.Hidden)
                                 .Select(f =>
                                 {
-                                    string ctrlName = "";
-                                    string ctrlId = "";
-
-                                    //查询的下拉框没选编辑器，那就默认用输入框
-                                    if (f.Ctrl != null)
-                                    {
-                                        ctrlName = f.CtrlName;
-                                        ctrlId = f.Ctrl.CtrlId;
-                                    }
-                                    else
-                                    {
-                                        ctrlName = "Ctrl_029_01.ascx";
-                                        ctrlId = cESCtrlRepo.SINGLE_LINE_TEXT;
-                                    }
-
                                     return new FldDef
                                     {
                                         Id = f.FldId,
                                         Name = f.FldName,
-                                        BizName = f.BizName,
-                                        BizType = f.BizType,
-                                        Type = (CESEnum_DBDataType)f.DataType,
+                                        Type = (int)f.BaseType,
                                         Alias = f.Alias,
                                         IsGrp = f.IsGrp,
-                                        Width = f.Width,
-                                        LinkMask = f.LinkMask,
-                                        CtrlId = ctrlId,
-                                        CtrlName = ctrlName,
-                                        CtrlPara = ctrlName == cESCtrlRepo.SINGLE_LINE_TEXT ? "" : f.Ctrl.GetPara(cESCtrlItem.QRY_LST)
                                     };
                                 }))
                         }));
@@ -517,13 +473,9 @@ namespace EsWeb.Controllers
                         Flds = new List<FldDef>(
                             std.Flds.Select(f => new FldDef
                             {
-                                Id = f.StdfId,
-                                Name = f.StdfName,
-                                BizName = f.BizName,
-                                BizType = f.BizType,
-                                Type = f.StdfType,
-                                OrigLinkMask = f.StdfLinkMask,
-                                OrigLink = f.StdfLink,
+                                Id = f.FldId,
+                                Name = f.FldName,
+                                Type = f.BaseType,
                             }))
                     });
 
@@ -536,43 +488,21 @@ namespace EsWeb.Controllers
             {
                 Name = t.Name,
                 Id = t.Id,
-                IsMain = t.Main,
+                IsMain = !string.IsNullOrEmpty(t.PkFlds),
                 Flds = new List<FldDef>(
-                    t.Flds.Where(f => f.bExport)
+                    t.Fields.Where(f => !f.Hidden)
                     .Select(f =>
                     {
-                        string ctrlName = "";
-                        string ctrlId = "";
-
-                        //下拉框没选编辑器，那就默认用输入框
-                        if (f.Ctrl != null)
-                        {
-                            ctrlName = f.CtrlName;
-                            ctrlId = f.Ctrl.CtrlId;
-                        }
-                        else
-                        {
-                            ctrlName = "Ctrl_029_01.ascx";
-                            ctrlId = cESCtrlRepo.SINGLE_LINE_TEXT;
-                        }
-
                         return new FldDef
                         {
-                            Id = f.FldId,
-                            Name = f.FldName,
-                            BizName = f.BizName,
-                            BizType = f.BizType,
-                            Type = (CESEnum_DBDataType)f.DataType,
+                            Id = f.Id,
+                            Name = f.Name,
+                            Type = (int)f.BaseType,
                             Alias = f.Alias,
-                            IsGrp = f.IsGrp,
-                            Width = f.Width,
-                            LinkMask = f.LinkMask,
-                            ComboStyle = (int)f.ComboStyle,
-                            ComboFix = (f.ComboFix == "1"),
+                            IsGrp = f.GrpNo > 0,
+                            StdType = (int)f.StdType,
                             StdId = f.StdId,
-                            CtrlId = ctrlId,
-                            CtrlName = ctrlName,
-                            CtrlPara = ctrlName == cESCtrlRepo.SINGLE_LINE_TEXT ? "" : f.Ctrl.GetPara(cESCtrlItem.QRY_LST)
+                            IsPk = f.IsPk
                         };
                     })
                 )

@@ -31,6 +31,9 @@ namespace EsWeb.Models
         public int StdType;
         public int StdId;
         public bool IsPk;
+        /// <summary>The field's alias, and whether it groups the rows (the forms' filter fields).</summary>
+        public string Alias;
+        public bool IsGrp;
     }
 
     /// <summary>

@@ -1,10 +1,18 @@
 namespace EsWeb.Models
 {
-    /// <summary>An item of a list with its position in the list (as the forms hand a workflow's steps to the client).</summary>
+    /// <summary>A pair of values (a, b) for the client, with its position idx in a list where that counts.</summary>
     public class zs<T1, T2>
     {
         public T1 a;
         public T2 b;
         public int idx;
+
+        public zs() { }
+
+        public zs(T1 a, T2 b)
+        {
+            this.a = a;
+            this.b = b;
+        }
     }
 }

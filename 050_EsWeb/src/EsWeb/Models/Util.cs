@@ -595,6 +595,91 @@ namespace EsWeb.Models
             return dt;
         }
 
+        /// <summary>The rows of a record set as a DataTable holding only the columns named in cols (a comma list), in its order.</summary>
+        public static DataTable ToDataTable(this IESRecordset rs, IEnumerable<string> linkFlds, string cols)
+        {
+            var dt = rs.ToDataTable(linkFlds);
+            var keep = (cols ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Where(c => dt.Columns.Contains(c)).ToList();
+            foreach (var col in dt.Columns.Cast<DataColumn>().Where(c => !keep.Contains(c.ColumnName)).ToList()) dt.Columns.Remove(col);
+            for (int i = 0; i < keep.Count; i++) dt.Columns[keep[i]].SetOrdinal(i);
+            return dt;
+        }
+
+        /// <summary>The rows of a cross table's statistics as a DataTable, each field's column captioned with its alias or name.</summary>
+        public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
+        {
+            var dt = rs.ToDataTable(GetLinkFldNames(tab.Fields));
+            foreach (DataColumn col in dt.Columns)
+            {
+                var f = FieldOfColumn(tab, col.ColumnName);
+                if (f != null) col.Caption = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
+            }
+            return dt;
+        }
+
+        /// <summary>The values of the table's fields shown in each field's data format (as a word form shows them, XmlWord.SetText).</summary>
+        public static DataTable AppendFmt(this DataTable dt, ESRtTable tab, CESTypeConnState st)
+        {
+            foreach (DataColumn col in dt.Columns)
+            {
+                var f = FieldOfColumn(tab, col.ColumnName);
+                if (f == null || (string.IsNullOrEmpty(f.DataFormat) && f.BaseType != CESEnum_BaseType.esBaseTypeDate)) continue;
+                foreach (DataRow row in dt.Rows)
+                {
+                    if (row[col] != DBNull.Value)
+                        row[col] = XmlWord.SetText(new WordData(f.BaseType, f.TimeFmt, row[col]) { DataFormat = f.DataFormat });
+                }
+            }
+            return dt;
+        }
+
+        /// <summary>
+        /// The table's picture and signature fields (when getPic or getOri) and file fields with a column "&lt;column&gt;_link"
+        /// beside each: the site path of the picture, written to the session's folder, or the names of the files.
+        /// </summary>
+        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, ESRtTable tab, bool getPic, bool getOri)
+        {
+            var picTypes = new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature };
+            var linkTypes = new[] { CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files };
+            var cols = dt.Columns.Cast<DataColumn>().Select(c => new { c.ColumnName, f = FieldOfColumn(tab, c.ColumnName) }).Where(c => c.f != null).ToList();
+            return AppendLinks(dt, st, (getPic || getOri) ? cols.Where(c => picTypes.Contains(c.f.SpecialBaseType)).Select(c => c.ColumnName).ToList() : new List<string>(),
+                cols.Where(c => linkTypes.Contains(c.f.SpecialBaseType)).Select(c => c.ColumnName).ToList());
+        }
+
+        /// <summary>A query's picture, signature and file fields with their "&lt;column&gt;_link" column (see the table's AppendLinks).</summary>
+        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, IEnumerable<cESQryFld> flds)
+        {
+            Func<cESQryFld, string> col = f => string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias;
+            return AppendLinks(dt, st, flds.Where(f => f.IsPicFld || f.IsSignFld).Select(col).Where(dt.Columns.Contains).ToList(),
+                flds.Where(f => f.IsLinkFld).Select(col).Where(dt.Columns.Contains).ToList());
+        }
+
+        static DataTable AppendLinks(DataTable dt, CESTypeConnState st, List<string> picCols, List<string> linkCols)
+        {
+            Func<List<string>, List<string>> nos = cs => dt.Rows.Cast<DataRow>().SelectMany(r => cs.SelectMany(c => Convert.ToString(r[c]).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))).Distinct().ToList();
+            var picNos = nos(picCols);
+            var linkNos = nos(linkCols);
+            if (picNos.Count == 0 && linkNos.Count == 0) return dt;
+            var casePic = new ESCasePic();
+            casePic.Connect(st);
+            var pics = picNos.Count == 0 ? new Dictionary<string, string>() : casePic.GetPicsToLocal(string.Join(",", picNos), st.SesWorkDir());
+            var links = linkNos.Count == 0 ? new Dictionary<string, string>() : casePic.GetPicLinkFileName(CESEnum_PicOrLink.eLink, string.Join(",", linkNos));
+            foreach (var c in picCols.Concat(linkCols))
+            {
+                var found = picCols.Contains(c) ? pics.ToDictionary(p => p.Key, p => p.Value.MakeRelative()) : links;
+                var link = dt.Columns.Contains(c + "_link") ? dt.Columns[c + "_link"] : dt.Columns.Add(c + "_link", typeof(string));
+                foreach (DataRow row in dt.Rows)
+                    row[link] = string.Join(",", Convert.ToString(row[c]).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Where(found.ContainsKey).Select(n => found[n]));
+            }
+            return dt;
+        }
+
+        /// <summary>The field of the table whose values a data column holds (named F&lt;id&gt;, &lt;id&gt; or the field's name).</summary>
+        static ESRtField FieldOfColumn(ESRtTable tab, string col)
+        {
+            return tab.Fields.FirstOrDefault(f => col == f.LocalName || col == f.Id.ToString() || string.Equals(col, f.Name, StringComparison.OrdinalIgnoreCase));
+        }
+
         /// <summary>
         /// The cells of a book with the client's changes joined in (data: a JSON list of { t sheet, r row, c column,
         /// v value, txt shown text, src source, s state }, URL-encoded when paramsIsEncoded); getTxt formats a

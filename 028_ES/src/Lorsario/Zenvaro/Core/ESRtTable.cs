@@ -137,6 +137,9 @@ namespace Lorsario.Zenvaro.Core
 
         public string SheetName = "";
 
+        /// <summary>The name of the standard list that picks the table's records, as the web's forms list them; this version's tables (ES_Rtts) name none.</summary>
+        public string StdListName = "";
+
         public CESEnum_TabStyle Style = CESEnum_TabStyle.simple;
         public string Alias = "";
 
