@@ -488,7 +488,7 @@ namespace EsWeb.Controllers
             {
                 Name = t.Name,
                 Id = t.Id,
-                IsMain = !string.IsNullOrEmpty(t.PkFlds),
+                IsMain = t == tmpTabs[0],
                 Flds = new List<FldDef>(
                     t.Fields.Where(f => !f.Hidden)
                     .Select(f =>
