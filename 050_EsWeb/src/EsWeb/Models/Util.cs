@@ -765,6 +765,28 @@ namespace EsWeb.Models
             return extra == null ? result : Mixin(result, extra);
         }
 
+        /// <summary>
+        /// The rows of a group table (a column per group field, as a form's or list's group tree reads them) as a tree by
+        /// its columns: the distinct values of the first column, under each the distinct values of the next in its rows,
+        /// and so on; each node { id: the values from the root joined by tabs, text: its value, fld: its column, children }.
+        /// </summary>
+        public static List<object> MakeTree(this DataTable dt)
+        {
+            return GroupNodes(dt.Rows.Cast<DataRow>(), dt.Columns.Cast<DataColumn>().ToList(), 0, "");
+        }
+
+        static List<object> GroupNodes(IEnumerable<DataRow> rows, List<DataColumn> cols, int level, string path)
+        {
+            if (level >= cols.Count) return new List<object>();
+            return rows.GroupBy(r => Convert.ToString(r[cols[level]])).Select(g => (object)new
+            {
+                id = path + g.Key,
+                text = g.Key,
+                fld = cols[level].ColumnName,
+                children = GroupNodes(g, cols, level + 1, path + g.Key + "\t")
+            }).ToList();
+        }
+
         /// <summary>The rows of table (k, v, fk) as a tree: each node { id, text, children }.</summary>
         public static List<object> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
         {
