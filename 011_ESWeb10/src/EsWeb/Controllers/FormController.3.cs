@@ -160,7 +160,7 @@ namespace EsWeb.Controllers
 
 		public ApiResult GetDataList(string id, CESEnum_objType type, int page = 1, int size = 0)
 		{
-			if (type == CESEnum_objType.objUnknown)
+			if (type == CESEnum_objType.objRt)
 				return GetData(id, false, 0, page, size);
 			else if (type == CESEnum_objType.objQry)
 				return QryData(int.Parse(id), page, 0);
@@ -322,6 +322,7 @@ namespace EsWeb.Controllers
 			{
 				try
 				{
+#if false // another version's body: its query table esqry, cDbManagerRepo, cESQryRepo and ExportAllPage stand nowhere in this version
 					string qryType = "";
 
 					using (cDbManagerRepo d = new cDbManagerRepo())
@@ -446,7 +447,7 @@ namespace EsWeb.Controllers
 								int pk = FindPk(dt.Columns);
 								for (int k = 0; k < valueTable.Rows.Count; k++)
 								{
-									var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
+									var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
 									var dic = new Dictionary<string, string>();
 									// An empty ids string is passed when dt has no rows.
 									var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
@@ -518,7 +519,7 @@ namespace EsWeb.Controllers
 									int Pk = FindPk(dt.Columns);
 									for (int k = 0; k < valueTable.Rows.Count; k++)
 									{
-										var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
+										var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
 										var dic = new Dictionary<string, string>();
 										var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
 										if (rtType == 0)
@@ -594,6 +595,10 @@ namespace EsWeb.Controllers
 					// Status 2 marks the token's file as ready. This runs whichever branch
 					// produced ms.
 					Util.SaveFile(Cache, ms, "temp", token, 2);
+#else
+					var ms = CreateListFileForExportQry(id, isAll, withFile, Util.Md5(token), sort, order, grp, filter, kw, page, size, withSub, globalFilter);
+					Util.SaveFile(Cache, ms, withFile ? "temp.zip" : "temp.xlsx", "", token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+#endif
 				}
 				finally
 				{
