@@ -602,16 +602,6 @@ namespace EsWeb.Models
             return dt;
         }
 
-        /// <summary>The rows of a record set as a DataTable holding only the columns named in cols (a comma list), in its order.</summary>
-        public static DataTable ToDataTable(this IESRecordset rs, IEnumerable<string> linkFlds, string cols)
-        {
-            var dt = rs.ToDataTable(linkFlds);
-            var keep = (cols ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Where(c => dt.Columns.Contains(c)).ToList();
-            foreach (var col in dt.Columns.Cast<DataColumn>().Where(c => !keep.Contains(c.ColumnName)).ToList()) dt.Columns.Remove(col);
-            for (int i = 0; i < keep.Count; i++) dt.Columns[keep[i]].SetOrdinal(i);
-            return dt;
-        }
-
         /// <summary>The rows of a cross table's statistics as a DataTable, each field's column captioned with its alias or name.</summary>
         public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
         {
@@ -715,57 +705,6 @@ namespace EsWeb.Models
             return tree;
         }
 
-        /// <summary>
-        /// A cross table's rows (one a cell: _rcid, _rn, _cn and the values) as one row a record and row number, each value
-        /// in the column of its field and column number ("F12_3").
-        /// </summary>
-        public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
-        {
-            var cells = rs.ToDataTable();
-            if (!cells.Columns.Contains("_cn")) return cells;
-            var keys = cells.Columns.Cast<DataColumn>().Select(c => c.ColumnName).Where(c => c == "_rcid" || c == "_rn").ToList();
-            var values = cells.Columns.Cast<DataColumn>().Select(c => c.ColumnName).Where(c => c != "_cn" && !keys.Contains(c)).ToList();
-            var dt = new DataTable();
-            foreach (var k in keys) dt.Columns.Add(k, typeof(object));
-            var rows = new Dictionary<string, DataRow>();
-            foreach (DataRow cell in cells.Rows)
-            {
-                string key = string.Join("|", keys.Select(k => Convert.ToString(cell[k])));
-                if (!rows.TryGetValue(key, out var row))
-                {
-                    row = dt.NewRow();
-                    foreach (var k in keys) row[k] = cell[k];
-                    dt.Rows.Add(row);
-                    rows.Add(key, row);
-                }
-                foreach (var v in values)
-                {
-                    string col = v + "_" + Convert.ToString(cell["_cn"]);
-                    if (!dt.Columns.Contains(col)) dt.Columns.Add(col, typeof(object));
-                    row[col] = cell[v];
-                }
-            }
-            return dt;
-        }
-
-        /// <summary>
-        /// The picture and attachment cells of the table's fields (columns named by field id, "12" or "F12") as LinkVal:
-        /// the number, the file's name and its address in the session's folder; the picture columns stand in
-        /// ExtendedProperties["pics"].
-        /// </summary>
-        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, ESRtTable tab, bool thumbShowInGrid = false, bool mouseEnterShowPic = false)
-        {
-            var pics = new List<string>();
-            var links = new List<string>();
-            foreach (DataColumn c in dt.Columns)
-            {
-                var f = tab?.Fields.Find(it => "F" + it.Id == c.ColumnName || it.Id.ToString() == c.ColumnName);
-                if (f?.BaseType == CESEnum_BaseType.esBaseTypePic) pics.Add(c.ColumnName);
-                else if (f?.BaseType == CESEnum_BaseType.esBaseTypeLink) links.Add(c.ColumnName);
-            }
-            return AppendLinks(dt, st, pics, links);
-        }
-
         /// <summary>As AppendLinks of a form's table, for the list fields fldIds of a standard list (columns "F12", or by the field's name).</summary>
         public static DataTable AppendLinks(DataTable dt, CESTypeConnState st, ListFlds flds, List<int> fldIds, bool thumbShowInGrid, bool mouseEnterShowPic)
         {
@@ -785,31 +724,6 @@ namespace EsWeb.Models
         public static DataTable AppendLinks(DataTable dt, CESTypeConnState st, string picFlds)
         {
             return AppendLinks(dt, st, picFlds.Split(',').Where(dt.Columns.Contains).ToList(), new List<string>());
-        }
-
-        private static DataTable AppendLinks(DataTable dt, CESTypeConnState st, List<string> pics, List<string> links)
-        {
-            dt.ExtendedProperties["pics"] = pics;
-            var cols = pics.Concat(links).ToList();
-            var nos = dt.Rows.Cast<DataRow>().SelectMany(r => cols.Select(c => Convert.ToString(r[c]))).Where(n => n != "").Distinct().ToList();
-            if (nos.Count == 0) return dt;
-            var casePic = new ESCasePic();
-            casePic.Connect(st);
-            string dir = st.SesWorkDir();
-            Directory.CreateDirectory(dir);
-            var files = casePic.GetPicsToLocal(string.Join(",", nos), dir);
-            foreach (DataRow r in dt.Rows)
-            {
-                foreach (var c in cols)
-                {
-                    string no = Convert.ToString(r[c]);
-                    if (no != "" && files.TryGetValue(no, out var path))
-                    {
-                        r[c] = new EsWeb.Utility.ESWebCore.LinkVal { No = no, Disp = Path.GetFileName(path), Path = path.MakeRelative() };
-                    }
-                }
-            }
-            return dt;
         }
 
         /// <summary>The standard list's date fields (base type 3) as dates, without a time of day when they hold none.</summary>
@@ -922,10 +836,6 @@ namespace EsWeb.Models
             return extra == null ? result : Mixin(result, extra);
         }
 
-<<<<<<< HEAD
-        /// <summary>The rows of table (k, v, fk) as a tree of StdTreeItemParam (Id, Name, Parent, Children).</summary>
-        public static List<StdTreeItemParam> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
-=======
         /// <summary>
         /// The rows of a group table (a column per group field, as a form's or list's group tree reads them) as a tree by
         /// its columns: the distinct values of the first column, under each the distinct values of the next in its rows,
@@ -948,9 +858,8 @@ namespace EsWeb.Models
             }).ToList();
         }
 
-        /// <summary>The rows of table (k, v, fk) as a tree: each node { id, text, children }.</summary>
-        public static List<object> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
->>>>>>> h-esweb-forms2
+        /// <summary>The rows of table (k, v, fk) as a tree of StdTreeItemParam (Id, Name, Parent, Children).</summary>
+        public static List<StdTreeItemParam> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
         {
             var nodes = dt.Rows.Cast<DataRow>().Select(r => new StdTreeItemParam
             {
