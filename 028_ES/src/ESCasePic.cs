@@ -287,6 +287,105 @@ public partial class ESCasePic : BOSet
         return r;
     }
 
+    /// <summary>The web site's file links: the cases that hold the picture or link numbered no.</summary>
+    public List<string> GetRcIdsByNo(CESEnum_PicOrLink type, string no)
+    {
+        cESParams ps = new cESParams();
+        ps.SetText(0, "No", no);
+        IESRecordset rs = m_oDba.ExecQuery("select RcId from " + table(type) + " where No=?", ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        var rcIds = new List<string>();
+        using (rs)
+        {
+            while (!rs.eof) { rcIds.Add(rs.get_fieldsText(0)); rs.MoveNext(); }
+        }
+        return rcIds;
+    }
+
+    /// <summary>The numbered picture written into the session's work folder; its file (empty when there is none).</summary>
+    public string GetPicFile(string no)
+    {
+        string path = "";
+        cbj(CESEnum_PicOrLink.ePic, no, ref path);
+        return path;
+    }
+
+    /// <summary>
+    /// The numbered pictures written into dir, each with a thumbnail (at most 100 pixels wide or high) beside it;
+    /// number → (thumbnail, original), the original empty unless getOri.
+    /// </summary>
+    public Dictionary<string, Tuple<string, string>> GetThumbAndOriToLocal(string nos, string dir, bool getOri)
+    {
+        ClearErr();
+        var r = new Dictionary<string, Tuple<string, string>>();
+        try
+        {
+            foreach (var p in GetPicsToLocal(nos, dir))
+            {
+                string thumb = Path.Combine(dir, p.Key + "_thumb" + Path.GetExtension(p.Value));
+                using (var img = System.Drawing.Image.FromFile(p.Value))
+                {
+                    double k = Math.Min(1.0, 100.0 / Math.Max(img.Width, img.Height));
+                    using (var t = img.GetThumbnailImage(Math.Max(1, (int)(img.Width * k)), Math.Max(1, (int)(img.Height * k)), null, IntPtr.Zero))
+                        t.Save(thumb, img.RawFormat);
+                }
+                r[p.Key] = Tuple.Create(thumb, getOri ? p.Value : "");
+            }
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+        }
+        return r;
+    }
+
+    /// <summary>
+    /// The web API's pictures and attachments of new cases (by data table name, each with its reserved number,
+    /// field and Base64 content): each file is stored under its number for the case whose field holds it.
+    /// </summary>
+    public bool BatchInsPicOrLink(Dictionary<string, List<CESType_PicOrLinkInfoByBase64>> files, string rtId, ESRtTables rtts)
+    {
+        ClearErr();
+        try
+        {
+            var pics = new List<CESType_PicOrLinkInfo>();
+            var links = new List<CESType_PicOrLinkInfo>();
+            string dir = DBHelper.GetKKWkDir(this.m_oConnState, "");
+            Directory.CreateDirectory(dir);
+            foreach (var dt in files)
+            {
+                foreach (var x in dt.Value)
+                {
+                    cESParams ps = new cESParams();
+                    ps.SetText(0, "No", "%" + x.no + "%");
+                    IESRecordset rs = m_oDba.ExecQuery("select RcId from " + dt.Key + " where " + x.rtfName + " like ?", ps);
+                    if (rs == null) ThrowError(m_oDba.errDescription);
+                    string rcId;
+                    using (rs) rcId = rs.eof ? "" : rs.get_fieldsText(0);
+                    if (rcId == "") continue;
+                    string file = Path.Combine(dir, x.no + Path.GetExtension(x.fileName));
+                    File.WriteAllBytes(file, Convert.FromBase64String(x.base64));
+                    var info = new CESType_PicOrLinkInfo
+                    {
+                        rcId = rcId, no = x.no, rtId = rtId, rtfId = x.rtfId, sh = x.sh, name = x.fileName,
+                        fileName = x.fileName, display = x.fileName, fileType = Path.GetExtension(x.fileName).TrimStart('.'),
+                        sourcePath = file
+                    };
+                    (x.iType == 1 ? pics : links).Add(info);
+                }
+            }
+            var arr = new CESType_PicOrLinkInfo[2, Math.Max(1, Math.Max(pics.Count, links.Count))];
+            for (int i = 0; i < pics.Count; i++) arr[0, i] = pics[i];
+            for (int i = 0; i < links.Count; i++) arr[1, i] = links[i];
+            return cbs(arr, pics.Count, links.Count);
+        }
+        catch (Exception ex)
+        {
+            SetErr(ex);
+            return false;
+        }
+    }
+
     /// <summary>The template's cases that have pictures or links, as a comma list.</summary>
     public string cbh(string rtId)
     {

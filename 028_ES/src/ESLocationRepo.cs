@@ -24,6 +24,36 @@ public class ESLocationRepo : BOSet
         this.SetMainTable("ES_CaseLocation", "", "", "", "", "");
     }
 
+    /// <summary>The locations of field rtfId of the cases rcIds (a comma list), by case (its first row's).</summary>
+    public Dictionary<string, ESLocation> GetLocations(string rcIds, int rtfId)
+    {
+        var r = new Dictionary<string, ESLocation>();
+        if (string.IsNullOrEmpty(rcIds)) return r;
+        string[] ids = rcIds.Split(',');
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "RtfId", rtfId);
+        for (int i = 0; i < ids.Length; i++) ps.SetText(i + 1, "RcId" + i, ids[i]);
+        string sql = "select RcId,Name,Address,Latitude,Longitude,RealLatitude,RealLongitude from ES_CaseLocation where RtfId=? and RcId in ("
+            + string.Join(",", Array.ConvertAll(ids, x => "?")) + ") order by RcId, RowIndex";
+        IESRecordset rs = m_oDba.ExecQuery(sql, ps);
+        if (rs == null) ThrowError(m_oDba.errDescription);
+        using (rs)
+        {
+            for (; !rs.eof; rs.MoveNext())
+            {
+                string rcId = rs.get_fieldsText("RcId");
+                if (r.ContainsKey(rcId)) continue;
+                r[rcId] = new ESLocation
+                {
+                    Name = rs.get_fieldsText("Name"), Address = rs.get_fieldsText("Address"),
+                    Latitude = rs.get_fieldsDouble("Latitude"), Longitude = rs.get_fieldsDouble("Longitude"),
+                    RealLatitude = rs.get_fieldsDouble("RealLatitude"), RealLongitude = rs.get_fieldsDouble("RealLongitude")
+                };
+            }
+        }
+        return r;
+    }
+
     /// <summary>Records x as the location of field rtfId in row rowIndex of case rcId, replacing the one stored there.</summary>
     public void SaveCaseLocation(ESLocation x, string rcId, int rtfId, int rowIndex)
     {

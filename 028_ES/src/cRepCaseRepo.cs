@@ -137,11 +137,13 @@ public class cRepCaseRepo : BOSet
         state = rc.State;
     }
 
-    public void CheckState(string rcId, ref string rtId, ref string wiId, ref bool openedByOther, ref string openByName, ref string desc,
+    public bool CheckState(string rcId, ref string rtId, ref string wiId, ref bool openedByOther, ref string openByName, ref string desc,
         ref bool exists, ref bool locked, ref int state)
     {
         bool lockedDelete = false;
+        ClearErr();
         CheckState(rcId, ref rtId, ref wiId, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref lockedDelete, ref state);
+        return ErrNumber == 0;
     }
 
     /// <summary>The web site's forms: whether the case exists (the error is set when it can't be read).</summary>

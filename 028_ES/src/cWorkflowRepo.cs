@@ -510,6 +510,24 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The web API's choice of a completion task: the names of the tasks of the workflow of rtId (those not
+    /// deleted), joined by ","; pId gets the workflow's process.
+    /// </summary>
+    public string GetWfTasks(string rtId, ref int pId)
+    {
+        cESParams where = new cESParams();
+        where.SetText(0, "RtId", rtId);
+        string result = "";
+        foreach (cWfTask t in ReadTasks(where))
+        {
+            pId = t.PId;
+            if (!t.IfDel)
+                Pubfunc.f_appItemToList(t.TName, ref result, ",");
+        }
+        return result;
+    }
+
+    /// <summary>
     /// Whether work items of task tId exist (running or done); reason lists their cases.
     /// </summary>
     public bool CheckDoExist(int tId, ref string reason)

@@ -90,7 +90,7 @@ namespace Spire.Xls.Core
 {
     public interface IBorder
     {
-        LineStyleType LineStyle { get; }
+        LineStyleType LineStyle { get; set; }
         Color Color { get; }
     }
 
@@ -140,10 +140,15 @@ namespace Spire.Xls.Collections
                 }
             }
 
+            // A style set on the border holds for this border object (the workbook is read, not saved).
+            LineStyleType? setStyle;
+
             public LineStyleType LineStyle
             {
+                set { setStyle = value; }
                 get
                 {
+                    if (setStyle.HasValue) return setStyle.Value;
                     switch (Npoi)
                     {
                         case BorderStyle.None: return LineStyleType.None;

@@ -27,6 +27,17 @@ namespace Spire.Xls
 
         public Workbook() { Worksheets = new WorksheetsCollection(this); }
 
+        /// <summary>The workbook's defined names.</summary>
+        public List<NamedRange> NameRanges
+        {
+            get
+            {
+                var names = new List<NamedRange>();
+                for (int i = 0; i < Book.NumberOfNames; i++) names.Add(new NamedRange { Name = Book.GetNameAt(i).NameName });
+                return names;
+            }
+        }
+
         public void LoadFromFile(string fileName)
         {
             using (var fs = new FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)) LoadFromStream(fs);
@@ -130,6 +141,11 @@ namespace Spire.Xls
         public void Dispose() { Book?.Close(); }
     }
 
+    public class NamedRange
+    {
+        public string Name { get; set; }
+    }
+
     public class WorksheetsCollection : IEnumerable
     {
         readonly Workbook book;
@@ -143,6 +159,8 @@ namespace Spire.Xls
 
         public int Count { get { return sheets.Count; } }
         public Worksheet this[int index] { get { return sheets[index]; } }
+        /// <summary>The sheet of that name; null when there is none.</summary>
+        public Worksheet this[string name] { get { int i = book.Book.GetSheetIndex(name); return i < 0 ? null : sheets[i]; } }
 
         public void RemoveAt(int index)
         {

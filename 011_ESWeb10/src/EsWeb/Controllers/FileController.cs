@@ -158,7 +158,7 @@ namespace EsWeb.Controllers
             }
 
 
-            return Api(new zs<string, string>(fileName, file.FileName));
+            return Api(new { fileName, file.FileName });
         }
         /// <summary>
         /// 获取文件的图标
@@ -731,7 +731,7 @@ namespace EsWeb.Controllers
                 var file = WebCache.Get<CacheFile>(Cache.Pre + key);
                 if (file == null)
                 {
-                    var j = DBHelper.DecryptSM4_2(key);
+                    var j = DBHelper.DecryptSM4_2(key, DBHelper.cstEncryptKey);
                     if (string.IsNullOrEmpty(j))
                     {
                         return NotFound();

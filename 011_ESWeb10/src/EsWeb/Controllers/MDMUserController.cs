@@ -130,10 +130,10 @@ namespace EsWeb.Controllers
                                             oUser.DeptId = iRootId;
                                         }
                                         if (string.IsNullOrEmpty(mdmUser.DESC9)){
-                                            oUser.AccState = (int)CESEnum_UserAcc.UA_NORMAL;
+                                            oUser.AccState = (int)CESEnum_AccState.normal;
                                         }
                                         else{
-                                            oUser.AccState = (mdmUser.DESC9.ToUpper() == "LOFF") ? (int)CESEnum_UserAcc.UA_STAFFOUT : (int)CESEnum_UserAcc.UA_NORMAL;
+                                            oUser.AccState = (mdmUser.DESC9.ToUpper() == "LOFF") ? (int)CESEnum_AccState.disable : (int)CESEnum_AccState.normal;
                                         }
                                         if (!repoUser.Save(ref oUser)){
                                             ERRORS[mdmUser.CODE] = ERRORS.ContainsKey(mdmUser.CODE) ? ERRORS[sErrCode] += "用户[" + sErrCode + "]在账套[" + oApp.Db + "]中处理失败:" + repoUser.ErrDescription : "用户[" + sErrCode + "]在账套[" + oApp.Db + "]中处理失败:" + repoUser.ErrDescription;

@@ -416,9 +416,9 @@ namespace EsWeb.Controllers
             var data = from p in users
                        select new
                        {
-                           userId = p.SelfId,
-                           logId = p.LogId,
-                           desc = p.LogId + "-" + p.CnName
+                           userId = p.Id,
+                           logId = p.Login,
+                           desc = p.Login + "-" + p.Name
                        };
 
             return Api(data);

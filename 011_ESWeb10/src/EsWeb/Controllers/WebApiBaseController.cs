@@ -127,7 +127,7 @@ namespace EsWeb.Controllers
             return new ResponeBase(103, errCodeDic[103]);
 
          var tm = DateTime.Now;
-         var callTimes = m_oRequestLogRepo.GetLogCnt(m_oApiSetting.AppKey, CESEnum_WebApiAction.NotLog, tm.AddHours(-2), tm);
+         var callTimes = m_oRequestLogRepo.GetLogCnt(m_oApiSetting.AppKey, CESEnum_WebApiAction.getToken, tm.AddHours(-2), tm);
          if (callTimes > 100)
             return new ResponeBase(104, errCodeDic[104]);
          return new ResponeBase(0, errCodeDic[0]);

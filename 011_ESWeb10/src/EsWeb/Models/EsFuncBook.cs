@@ -987,7 +987,7 @@ namespace EsWeb.Models
 
             DataTable dt = Util.ToDataTable(dtRs);
             data.fmts = Util.GetStdListFmtMb(st, list);
-            data.flds = from t in l_arrHeaders select new bbi<int, string, int>(t.fldId, t.disName, t.baseType);
+            data.flds = from t in l_arrHeaders select new { t.fldId, t.disName, t.baseType };
 
             var returnKeys = (from t in list.GetStdFlds() where t.BaseType == 7 select string.IsNullOrEmpty(t.DispName) ? t.FldName : t.DispName).ToList();
 
@@ -1049,14 +1049,14 @@ namespace EsWeb.Models
             data.layout.TitleFld = (from t in baseinfos where t.IsReturnText && !t.Hidden select t.FldId).FirstOrDefault();
             if (data.layout.TitleFld == 0)
             {
-                data.layout.TitleFld = (from t in baseinfos where !t.Hidden && t.BaseType != cESBaseTypes.Blob select t.FldId).FirstOrDefault();
+                data.layout.TitleFld = (from t in baseinfos where !t.Hidden && t.BaseType != (int)CESEnum_BaseType.esBaseTypePic select t.FldId).FirstOrDefault();
             }
 
             //置摘要
             data.layout.DescFlds = (from f in baseinfos where (f.BaseType != (int)CESEnum_BaseType.esBaseTypePic) && !f.Hidden && f.FldId != data.layout.TitleFld select f.FldId).ToArray();
 
             //置签章附件
-            data.layout.IconFld = (from f in baseinfos where f.BaseType == cESBaseTypes.Blob && !f.Hidden select f.FldId).FirstOrDefault();
+            data.layout.IconFld = (from f in baseinfos where f.BaseType == (int)CESEnum_BaseType.esBaseTypePic && !f.Hidden select f.FldId).FirstOrDefault();
 
 
             return data;
@@ -1217,7 +1217,7 @@ namespace EsWeb.Models
 
             DataTable dt = Util.ToDataTable(dtRs);
             data.fmts = Util.GetStdListFmtMb(st, list);
-            data.flds = from t in l_arrHeaders select new bbi<int, string, int>(t.fldId, t.disName, t.baseType);
+            data.flds = from t in l_arrHeaders select new { t.fldId, t.disName, t.baseType };
 
             var returnKeys = (from t in list.GetStdFlds() where t.BaseType == 7 select string.IsNullOrEmpty(t.DispName) ? t.FldName : t.DispName).ToList();
 
@@ -1278,7 +1278,7 @@ namespace EsWeb.Models
 
 
             //置签章附件
-            data.layout.IconFld = (from f in std where f.BaseType == cESBaseTypes.Blob && !f.Hidden select f.FldId).FirstOrDefault();
+            data.layout.IconFld = (from f in std where f.BaseType == (int)CESEnum_BaseType.esBaseTypePic && !f.Hidden select f.FldId).FirstOrDefault();
 
 
 

@@ -17,7 +17,7 @@ namespace EsWeb.Models
         bool MultiRecords { get; }
         int RttId { get;}
 
-        void SetTable(int rttId, string name, bool multiRecords);
+        void SetTable(int rttId, string name, bool multiRecords = false);
         void AddField(RtFld f);
         object DftValue(string fldName);
         object DftValue(int rtfId);

@@ -530,7 +530,7 @@ namespace EsWeb.Models
             }
             bool isReadonly = GetFldUiProp(rtfId,i).Readonly;
             // The "r" flag is sent only for read-only fields whose input source is user input.
-            if (isReadonly && dataType == (int)CESEnum_DataInputDsType.UserInput)
+            if (isReadonly && dataType == (int)CESEnum_InputDsType.general)
             {
                 jsonObj.Add("r", 1);
             }
@@ -684,7 +684,7 @@ namespace EsWeb.Models
             if (this.HasWaterMarking())
             {
                 Dictionary<string, Object> userInfo = new Dictionary<string, Object>(StringComparer.OrdinalIgnoreCase);
-                ESCloudStruct.cESM em = new ESCloudStruct.cESM();
+                cESM em = new cESM();
                 em.Connect(m_st,"","");
                 // Fills userInfo with the login user's fields. Each key k then replaces the
                 // literal "<k>" in the watermark word.

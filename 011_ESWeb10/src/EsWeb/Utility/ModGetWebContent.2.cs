@@ -353,8 +353,8 @@ namespace EsWeb.Utility
         /// with equal keys share one "xl" node under cssNode, whose id is returned in cssXlId. When
         /// every part is empty, cssXlId is left unchanged.
         /// </summary>
-        private void f_getCellCss(ref CellRange c, ref string cssXlId, ref XmlElement cssNode, ref string errMsg, int fldId, int useBy,
-        Spire.Xls.Core.IConditionalFormat fmtCondition)
+        private void f_getCellCss(ref CellRange c, ref string cssXlId, ref XmlElement cssNode, ref string errMsg, int fldId, int useBy = 0,
+        Spire.Xls.Core.IConditionalFormat fmtCondition = null)
         //' 获取单元格的Css属性
         //'c 单元格的地址  Cell :c
         //'cssXlId 单元格与CSS关联的id

@@ -688,7 +688,7 @@ namespace EsWeb.Utility
             {
                 if (oSh.Charts.Count != 0)
                 {
-                    foreach (Chart oCh in oSh.Charts)
+                    foreach (Spire.Xls.Charts.Chart oCh in oSh.Charts)
                     {
                         cNode = moXML.CreateElement("chart");
                         Util.SetAttribute(cNode, "sheet", ((XlsWorksheetBase)oSh).Index );

@@ -233,7 +233,7 @@ namespace EsWeb.Controllers
                 //QryList
                 ESQryRepo qryRepo = new ESQryRepo();
                 qryRepo.Connect(st, "", "");
-                ESBasic.ObjectManagement.cESQry qry = qryRepo.GetOne(ConvertHelper.ToInt32(linkId));
+                cESQry qry = qryRepo.GetOne(ConvertHelper.ToInt32(linkId));
                 // If EchoError returns normally here, the next line dereferences a null query.
                 if (qry == null)
                 {

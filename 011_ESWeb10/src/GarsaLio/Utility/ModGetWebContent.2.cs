@@ -196,7 +196,7 @@ namespace EsWeb.Utility
             return fRes;
         }
         bool fs_getSpec(ref string spec, XmlElement PasNode,
-            XmlElement rcNode, int iSheetIndex, int r, int c, ref string errMsg, int displaceR, int displaceC, bool isValidate)
+            XmlElement rcNode, int iSheetIndex, int r, int c, ref string errMsg, int displaceR = 0, int displaceC = 0, bool isValidate = false)
         {
             Hashtable dNames = new Hashtable();
             int i;

@@ -156,7 +156,7 @@ namespace EsWeb.Utility
         /// </summary>
         /// <param name="c">Cell</param>
         /// <param name="stsNode">单元格格式集</param>
-        void f_getCellFormat(CellRange c, ref XmlElement stsNode, int fldId, IConditionalFormat oFormatConditon)
+        void f_getCellFormat(CellRange c, ref XmlElement stsNode, int fldId, IConditionalFormat oFormatConditon = null)
         {
             string numFmt = "";
             string numFmtOri = "";

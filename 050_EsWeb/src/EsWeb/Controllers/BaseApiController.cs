@@ -43,6 +43,14 @@ namespace EsWeb.Controllers
             jwtToken = MakeJWT();
             return true;
         }
+
+        /// <summary>The Feishu link's check: the session is still logged in, from the app fsAppId; jwt gets its token.</summary>
+        protected bool _CheckSessionVallid(ref string jwt, string fsAppId)
+        {
+            if (!IsLogin || st.clientInfo.fsAppId != fsAppId) return false;
+            jwt = MakeJWT();
+            return true;
+        }
     
         /// <summary>
         /// Remembers in the browser's cookies the application server the mobile site was opened from (the current one

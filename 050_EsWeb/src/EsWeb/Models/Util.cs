@@ -336,9 +336,11 @@ namespace EsWeb.Models
             return JObject.Parse(JsonConvert.SerializeXmlNode(doc.DocumentElement));
         }
 
-        public static object ToJsonNode(string xml)
+        /// <summary>An XML text as JSON text (the object ToXmlNode makes of it); empty for an empty text.</summary>
+        public static string ToJsonNode(string xml)
         {
-            return ToXmlNode(xml);
+            var node = ToXmlNode(xml);
+            return node == null ? "" : JsonConvert.SerializeObject(node);
         }
 
         #endregion
@@ -891,6 +893,127 @@ namespace EsWeb.Models
         {
             zip.EntryFactory = new ICSharpCode.SharpZipLib.Zip.ZipEntryFactory { IsUnicodeText = true };
             return zip;
+        }
+        #endregion
+
+        #region the web book's and the mobile forms' helpers
+
+        /// <summary>Writes dt into the sheet from (row, col), its column names first when withHeader; numbers stay numbers.</summary>
+        public static void Fill(this NPOI.SS.UserModel.ISheet sheet, int row, int col, bool withHeader, DataTable dt)
+        {
+            if (withHeader)
+            {
+                var r = sheet.GetRow(row) ?? sheet.CreateRow(row); row++;
+                for (int j = 0; j < dt.Columns.Count; j++) r.CreateCell(col + j).SetCellValue(dt.Columns[j].ColumnName);
+            }
+            foreach (DataRow dr in dt.Rows)
+            {
+                var r = sheet.GetRow(row) ?? sheet.CreateRow(row); row++;
+                for (int j = 0; j < dt.Columns.Count; j++)
+                {
+                    var c = r.CreateCell(col + j);
+                    object v = dr[j];
+                    if (v is IConvertible && !(v is string) && !(v is DateTime) && !(v is bool) && !(v is char)) c.SetCellValue(Convert.ToDouble(v));
+                    else c.SetCellValue(v == DBNull.Value || v == null ? "" : v is DateTime ? ((DateTime)v).ToString("yyyy-MM-dd HH:mm:ss") : v.ToString());
+                }
+            }
+        }
+
+        /// <summary>
+        /// The book's cells with the client's edits (params: a JSON array of {t, r, c, v} and, where given, txt, src
+        /// and s) written in; getTxt: a cell without txt gets its value's display text from the book's format.
+        /// </summary>
+        public static List<List<List<cell>>> JoinClnArrvToSession(string @params, WebBookRepo book, bool paramsIsEncoded, bool getTxt)
+        {
+            var arrV = book.m_oXlBookData.cells;
+            if (string.IsNullOrEmpty(@params)) return arrV;
+            if (paramsIsEncoded) @params = HttpUtility.UrlDecode(@params);
+            foreach (JObject ht in JArray.Parse(@params))
+            {
+                cell csRec = arrV[(int)ht["t"]][(int)ht["r"]][(int)ht["c"]];
+                string value = (string)ht["v"] ?? "";
+                csRec.v = value;
+                if (ht["txt"] != null) csRec.txt = (string)ht["txt"];
+                else if (getTxt)
+                {
+                    string txt = "", style = "";
+                    book.moFormat.getValByStyle(csRec.fid ?? "", ref value, ref txt, ref style);
+                    csRec.txt = txt;
+                }
+                if (value != "" && !string.IsNullOrEmpty((string)ht["src"])) csRec.src = (string)ht["src"];
+                if (ht["s"] != null && (int)ht["s"] < ConvertHelper.ToInt32(csRec.s)) csRec.s = (string)ht["s"];
+            }
+            return arrV;
+        }
+
+        /// <summary>The value in column col of row row of rs as a date; null when it holds none.</summary>
+        public static object getVal(IESRecordset rs, int row, int col)
+        {
+            object v = ((Array)rs.GetRows(1, row)).GetValue(col, 0);
+            DateTime d;
+            if (v is DateTime) return v;
+            return v != null && v != DBNull.Value && DateTime.TryParse(v.ToString(), out d) ? (object)d : null;
+        }
+
+        /// <summary>The numbers of a comma list stored in XML (as JoinNum4Xml writes them); null for an empty text.</summary>
+        public static float[] SplitNum4Xml(string s, IFormatProvider fmt)
+        {
+            if (string.IsNullOrEmpty(s)) return null;
+            return s.Split(',').Select(x => float.Parse(x, fmt)).ToArray();
+        }
+
+        /// <summary>The numbers as a comma list for XML.</summary>
+        public static string JoinNum4Xml(float[] nums, IFormatProvider fmt)
+        {
+            return nums == null ? "" : string.Join(",", nums.Select(x => x.ToString(fmt)));
+        }
+
+        /// <summary>
+        /// A mobile form item's input style from its field's kind: a picker over its standard (drop-down, tree,
+        /// list; autoComplete where several values or typing are allowed), or the style of its special base type
+        /// (sign, qrEncode, addr, url, img, file, ymd) and text otherwise.
+        /// </summary>
+        public static string GetItemSty(CESEnum_SpecialBaseType sbt, int baseType, CESEnum_StdType stdType, int stdId, bool mia = false)
+        {
+            if (stdType == CESEnum_StdType.stdSignature || sbt == CESEnum_SpecialBaseType.signature) return "sign";
+            if (stdId > 0 && (stdType == CESEnum_StdType.stdDropdown || stdType == CESEnum_StdType.stdTree
+                || stdType == CESEnum_StdType.stdList || stdType == CESEnum_StdType.stdDynamic)) return mia ? "autoComplete" : "picker";
+            switch (sbt)
+            {
+                case CESEnum_SpecialBaseType.qrcode: return "qrEncode";
+                case CESEnum_SpecialBaseType.location:
+                case CESEnum_SpecialBaseType.addr: return "addr";
+                case CESEnum_SpecialBaseType.url: return "url";
+                case CESEnum_SpecialBaseType.pic: return "img";
+                case CESEnum_SpecialBaseType.file:
+                case CESEnum_SpecialBaseType.files: return "file";
+                case CESEnum_SpecialBaseType.date:
+                case CESEnum_SpecialBaseType.dateortime:
+                case CESEnum_SpecialBaseType.dateandtime: return "ymd";
+            }
+            if (baseType == (int)CESEnum_BaseType.esBaseTypeDate) return "ymd";
+            if (baseType == (int)CESEnum_BaseType.esBaseTypePic) return "img";
+            if (baseType == (int)CESEnum_BaseType.esBaseTypeLink) return "file";
+            return "text";
+        }
+
+        /// <summary>The display formats of a standard list's fields on the mobile site (ES_DataField.DataFormat by field id).</summary>
+        public static Dictionary<int, string> GetStdListFmtMb(CESTypeConnState st, ESStdList list)
+        {
+            var fmts = new Dictionary<int, string>();
+            var ids = (from f in list.GetStdFlds() where f.FldId != 0 select f.FldId).Distinct().ToList();
+            if (ids.Count == 0) return fmts;
+            cESParams ps = new cESParams();
+            for (int i = 0; i < ids.Count; i++) ps.SetInt(i, "FldId" + i, ids[i]);
+            string sql = "select FldId, DataFormat from ES_DataField where FldId in (" + string.Join(",", ids.Select(x => "?")) + ")";
+            IDBAccessor dba = DBHelper.CreateDba(st);
+            using (IESRecordset rs = dba.ExecQuery(sql, ps))
+            {
+                if (rs == null) throw new Exception(dba.errDescription);
+                for (; !rs.eof; rs.MoveNext())
+                    if (!string.IsNullOrEmpty(rs.get_fieldsText(1))) fmts[rs.get_fieldsInt(0)] = rs.get_fieldsText(1);
+            }
+            return fmts;
         }
         #endregion
     }

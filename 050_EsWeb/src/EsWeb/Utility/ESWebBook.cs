@@ -232,7 +232,7 @@ namespace EsWeb.Utility
                     pushErr_(wb.ErrNumber, string.Format(error, "CaseSave", db, rtId, wb.thisBook.RtName, wiMsg));
                     return false;
                 }
-                WebBookRepo.CheckInBook(st,wb.thisBook,needSaveLog: true);
+                WebBookRepo.CheckInBook(st,wb.thisBook,true);
                 return true;
 
             }
@@ -433,7 +433,7 @@ namespace EsWeb.Utility
                 esm.Connect(st, "", Util.localDbKey(st));
                 ESRtTables rtts = new ESRtTables();
                 cUserTmpAcl tacl = new cUserTmpAcl();
-                if (!esm.GetBenchTmpTable(ref rtts, ref tacl, rtId, st.loginInfo.userId))
+                if (!esm.GetBenchTmpTable(ref rtts, ref tacl, rtId, st.loginInfo.userId, new ESCore3.CESType_UserOption()))
                 {
                     pushErr_(esm.ErrNumber, string.Format(error, "InitData", db, rtId, esm.ErrDescription));
                     return false;
@@ -848,7 +848,7 @@ namespace EsWeb.Utility
         {
             try
             {
-                st = DBHelper.GetConnBeforeLogin(server, port);
+                st = DBHelper.GetConnBeforeLogin(server, port, "");
                 // Every connection made here is tagged with application number 3 and a Temp
                 // working folder under the application base directory.
                 st.loginInfo.appNo = 3;

@@ -509,7 +509,7 @@ namespace EsWeb.Utility.ESWebCore
                         if ((!callOnOpenCase && f.linkType != Enum_LinkType.enolink) || !isSetLock)
                         {
                            //如果是检出/检入，则直接锁定，但对于联动属性，如果没有设置锁定，则不锁定
-                           isSetLock = f.LocType != Enum_LocType.CT_Unlock; // disableLock
+                           isSetLock = f.LocType != (int)CESEnum_LocType.other; // disableLock
                         }
 
                         // 值赋值3

@@ -841,6 +841,12 @@ namespace EsWeb.Utility.ESWebCore
                 return Util.Mixin(ret, new { cellColl = m_oXlBookData });
             }
         }
+
+        /// <summary>The address of the picture numbered no, as the file controller's GetPic serves it to this session.</summary>
+        private string _buildOpenImgUrl(string no)
+        {
+            return "File/GetPic?no=" + System.Web.HttpUtility.UrlEncode(no) + "&tk=" + Util.Md5(no + m_conn.loginInfo.sesId);
+        }
         #endregion
     }
 }

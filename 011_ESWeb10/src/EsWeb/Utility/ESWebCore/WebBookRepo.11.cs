@@ -249,7 +249,7 @@ namespace EsWeb.Utility.ESWebCore
 
         }
 
-        public string CreateRcFile(System.Xml.XmlElement moTpRootOld, string rootPath, bool saveCase, ref string err, string ruleIds, cTmp cTmp = null, bool returnWi = false)
+        public string CreateRcFile(System.Xml.XmlElement moTpRootOld, string rootPath, bool saveCase, ref string err, string ruleIds = "", cTmp cTmp = null, bool returnWi = false)
         {
             cTmpRepo repofile = new cTmpRepo();
             repofile.Connect(m_conn);
@@ -267,7 +267,7 @@ namespace EsWeb.Utility.ESWebCore
             System.Random ro = new Random();
             float rnd = (float)ro.NextDouble();
             string ftmpSaveName = rootPath + Path.DirectorySeparatorChar + ((DateTime.Now.TimeOfDay.TotalSeconds) + rnd).ToString();
-            if (!repofile.GetTmpFile(thisBook.RtId, ref ftmpSaveName, ref fileFormat, (EsWeb.Utility.ESWebCore.CESEnum_fileFormat)cTmp.FileFormat, true))
+            if (!repofile.GetTmpFile(thisBook.RtId, ref ftmpSaveName, ref fileFormat, (CESEnum_fileFormat)cTmp.FileFormat, true))
             {
                 return "";
             }
@@ -276,11 +276,11 @@ namespace EsWeb.Utility.ESWebCore
             CESType_FilterRule filter = new CESType_FilterRule();
             filter.rtIds = thisBook.RtId;
             filter.Ids = ruleIds;
-            filter.RuleType = ((int)CESEnum_RuleInsType.repFile).ToString();//只查询模板邮件
-            filter.Op = saveCase == false ? ((int)CESEnum_ExecMm.execByAfterCmd).ToString() : ((int)CESEnum_ExecMm.autoAtClick).ToString() + "," + ((int)CESEnum_ExecMm.execByAfterCurCmd).ToString();
+            filter.RuleType = ((int)Enum_RuleType.eRuleMail).ToString();//只查询模板邮件
+            filter.Op = saveCase == false ? ((int)Enum_esRuleOp.eUpd_Manual).ToString() : ((int)Enum_esRuleOp.eSave_FstSave).ToString() + "," + ((int)Enum_esRuleOp.eSave).ToString();
             if (returnWi)
             {
-                filter.Op = ((int)CESEnum_ExecMm.execByAfterSysCmd).ToString();
+                filter.Op = ((int)Enum_esRuleOp.eReturnWi).ToString();
             }
             if (thisBook.wftId > 0)
             {
@@ -696,7 +696,7 @@ namespace EsWeb.Utility.ESWebCore
         internal string GetFldLinkNetDisk(ESRtFldLink rtLink, int r, int c)
         {
             List<LinkPara> paras = GetFldLinkParam(rtLink, r, c);
-            string pStr = string.Join(string.Empty, paras.Select(t => { return t.key + t.value; }));
+            string pStr = string.Join(string.Empty, paras.Select(t => { return t.fld + t.val; }));
             return rtLink.LinkToUrl + pStr;
         }
     }

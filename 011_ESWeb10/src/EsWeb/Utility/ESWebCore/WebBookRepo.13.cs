@@ -38,7 +38,7 @@ namespace EsWeb.Utility.ESWebCore
         /// </summary>
         public bool Delete(List<string> rcIds, string rtId)
         {
-            cESM oEsm = new ESCalOrg.cESM();
+            cESM oEsm = new cESM();
             oEsm.Connect(this.m_conn, "", "");
             bool bTp = false;
             cSaveResult oSaveResult = new cSaveResult();
@@ -64,7 +64,7 @@ namespace EsWeb.Utility.ESWebCore
         /// </summary>
         public bool DealWis(string rtId, string rcIds, string wiIds, string xml, bool isBack = false)
         {
-            cESM oEsm = new ESCalOrg.cESM();
+            cESM oEsm = new cESM();
             oEsm.Connect(this.m_conn, "", "");
             if (isBack)
             {
@@ -93,7 +93,7 @@ namespace EsWeb.Utility.ESWebCore
 
         public bool Undo(string rcId, string wiId)
         {
-            cESM oEsm = new ESCalOrg.cESM();
+            cESM oEsm = new cESM();
             oEsm.Connect(this.m_conn, "", "");
 
             bool bCanUndo = false;
@@ -435,7 +435,7 @@ namespace EsWeb.Utility.ESWebCore
 
             ESRtTableRepo repo = new ESRtTableRepo();
             repo.Connect(m_conn, "", "");
-            m_oESTabs = repo.GetAll(rtId, _includeRules: true, _includeMatchedQry: false, _inlcudeParams: false, bNewAndExt: false);
+            m_oESTabs = repo.GetAll(rtId);
 
             m_oXlBookData = new XlBookData() { kk = tmpKK, cells = new List<List<List<cell>>>(), sheets = new List<sheet>(), cssLst = new Dictionary<string, cssXl>(), cssFonts = new Dictionary<string, cssfont>(), cssBorders = new Dictionary<string, cssborder>() }; ;
 
@@ -492,7 +492,7 @@ namespace EsWeb.Utility.ESWebCore
             bool Template = false;
             m_oWebContentHelper.LoadWebContent2DB(ref moTpRoot, thisBook.kk, ref Template);
 
-            IDBAccessor dba = m_oWebContentHelper.GetIfsts(this.thisBook.kk);
+            IESRecordset dba = m_oWebContentHelper.GetIfsts(this.thisBook.kk);
             // dba is disposed even if building the format throws.
             try
             {
@@ -513,7 +513,7 @@ namespace EsWeb.Utility.ESWebCore
             m_oRuleQrys = new cRuleQrys();
 
             XmlElement frontDesk = null;
-            ProcView_(ref frontDesk, false);
+            ProcView_(ref frontDesk, false, "", "");
             moTpRoot_old = moTpRoot;
 
             thisBook.TpXml = TpXml;
@@ -720,20 +720,8 @@ namespace EsWeb.Utility.ESWebCore
             // the merged layout.
             mergeAll();
 
-            // Each matched or closed rule covers the smallest box that holds both its M and N
-            // ranges, converted to 0-based.
-            var Intervals = m_oRuleQrys.Where(x => x.isRuleMatch || x.isClosed).Select(x =>
-                new CaseBookRuleInterval()
-                {
-                    rtId = thisBook.RtId,
-                    sh = x.sh - 1,
-                    r1 = x.rngM.r1 >= x.rngN.r1 ? x.rngN.r1 - 1 : x.rngM.r1 - 1,
-                    r2 = x.rngN.r2 >= x.rngM.r2 ? x.rngN.r2 - 1 : x.rngM.r2 - 1,
-                    c1 = x.rngM.c1 >= x.rngN.c1 ? x.rngN.c1 - 1 : x.rngM.c1 - 1,
-                    c2 = x.rngN.c2 >= x.rngM.c2 ? x.rngN.c2 - 1 : x.rngM.c2 - 1
-                }
-                );
-            thisBook.RulesInterval = new List<CaseBookRuleInterval>(Intervals);
+            // The book's rule lists again (its interval rules with their start conditions on the copied data).
+            InitRules_();
 
             var out_ = "";
             foreach (var cellS in changedCellParams)

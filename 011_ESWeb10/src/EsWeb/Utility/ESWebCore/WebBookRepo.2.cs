@@ -238,7 +238,7 @@ namespace EsWeb.Utility.ESWebCore
                                     {
                                         var cell = this.m_oXlBookData.cells[sheetId][row][col];
                                         string v = cell.v;
-                                        FldPropBind(sheetId, row, col, isOpenCase ? new List<string>() : null, RefreshRuleDataAfterPropBind: !string.IsNullOrEmpty(fillFlds));
+                                        FldPropBind(sheetId, row, col, isOpenCase ? new List<string>() : null, clearWhenNull: !string.IsNullOrEmpty(fillFlds));
                                     }
                                     else if (table.Style == CESEnum_TabStyle.byRow)
                                     {
@@ -246,7 +246,7 @@ namespace EsWeb.Utility.ESWebCore
                                         {
                                             var cell = this.m_oXlBookData.cells[sheetId][r - 1][col];
                                             string v = cell.v;
-                                            FldPropBind(sheetId, r - 1, col, isOpenCase ? new List<string>() : null, RefreshRuleDataAfterPropBind: !string.IsNullOrEmpty(fillFlds));
+                                            FldPropBind(sheetId, r - 1, col, isOpenCase ? new List<string>() : null, clearWhenNull: !string.IsNullOrEmpty(fillFlds));
                                         }
                                     }
                                     else if (table.Style == CESEnum_TabStyle.simple && field.Rng.c1 == field.Rng.c2)//列表中的属性绑定
@@ -255,7 +255,7 @@ namespace EsWeb.Utility.ESWebCore
                                         {
                                             var cell = this.m_oXlBookData.cells[sheetId][row][c - 1];
                                             string v = cell.v;
-                                            FldPropBind(sheetId, row, c - 1, isOpenCase ? new List<string>() : null, RefreshRuleDataAfterPropBind: !string.IsNullOrEmpty(fillFlds));
+                                            FldPropBind(sheetId, row, c - 1, isOpenCase ? new List<string>() : null, clearWhenNull: !string.IsNullOrEmpty(fillFlds));
                                         }
                                     }
                                 }

@@ -41,7 +41,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 ESRtTable rtt = m_oESTabs[i];
                 //遍历所有报表
-                if (rtt.Style != CESEnum_TabStyle.byRow)
+                if (rtt.Style != CESEnum_TabStyle.cross)
                 {
                     t = new XlTable();
                     initTables_1Tab_(ref t, ref rtt, fldHasAuth, -1, oRecAuthExp);
@@ -72,6 +72,140 @@ namespace EsWeb.Utility.ESWebCore
             // calculator, so the calculator sees the final ranges.
             AdjustXlDtRngFromXml();
             if (moCalculator != null) moCalculator.SetXlTables(m_oTabs);
+        }
+
+        /// <summary>
+        /// The book's table of a template table: its fields with their ranges, types, standards and links. A cross
+        /// table is split by headMark (1 its head fields, 2 the records across, 0 the rest, in the table's own style);
+        /// a field is required when it is not null, authorised (fldsHasAuth, "*" all) and no auto id fills it before
+        /// the save (fldIdsHasAutoIdBeforeSave).
+        /// </summary>
+        private void initTables_1Tab_(ref XlTable xlTab, ref ESRtTable ESTab, string fldsHasAuth = "", int headMark = -1, string fldIdsHasAutoIdBeforeSave = "")
+        {
+            int minRf = 0, maxRf = 0, minCf = 0, maxCf = 0;
+            string sFlds = "";
+            bool bModifyHeadTab = ESTab.Style == CESEnum_TabStyle.cross;
+            xlTab.TabId = ESTab.Id;
+            xlTab.TabName = ESTab.Name;
+            xlTab.SheetId = ESTab.SheetId;
+            xlTab.Required = TableRequired_(ESTab, fldsHasAuth);
+            if (bModifyHeadTab) xlTab.LocalName = "T" + ESTab.Id + "_" + headMark;
+            xlTab.Style = bModifyHeadTab && headMark != 0 ? (headMark == 1 ? CESEnum_TabStyle.HeadFld : CESEnum_TabStyle.HeadRecord) : ESTab.Style;
+            xlTab.IsCross = bModifyHeadTab;
+            xlTab.ExtRightward = ESTab.ExtRightward;
+            xlTab.ExtDownward = ESTab.ExtDownward;
+            foreach (ESRtField f in ESTab.Fields)
+            {
+                if (bModifyHeadTab && f.HeadMark != headMark) continue;
+                XlField fld = new XlField();
+                fld.Parent = xlTab;
+                fld.fldId = f.Id;
+                fld.FldName = f.Name;
+                fld.LocalName = "F" + f.Id;
+                fld.BaseType = f.BaseType;
+                fld.TimeFmt = f.TimeFmt;
+                fld.LocType = f.LocType;
+                fld.headMark = f.HeadMark;
+                fld.NotNull = f.NotNull && !f.IsIdentity && !Pubfunc.f_itemExists(f.Id.ToString(), fldIdsHasAutoIdBeforeSave, ",")
+                    && (fldsHasAuth == "*" || Pubfunc.f_itemExists(f.Id.ToString(), fldsHasAuth, ","));
+                fld.notNullPrompt = f.Prompt;
+                fld.linkType = f.LinkType;
+                if (((int)f.LinkType > 0 && (int)f.LinkType < 3) || (int)f.LinkType == 4)
+                {
+                    ESRtFldLink link = f.FldLinks.Item(0);
+                    fld.linkRtId = link.LinkRtId;
+                    fld.linkRtName = link.LinkRtName;
+                    fld.linkUrl = link.LinkToUrl;
+                    fld.linkPara = link.LinkPara;
+                    fld.linkEditMode = (int)link.LinkEditMode;
+                }
+                fld.TreeSeparateFill = f.TreeSeparateFill;
+                fld.StdId = f.StdId;
+                fld.StdType = f.StdType;
+                fld.StdFilter = f.StdFilter;
+                fld.StdFilterSpec = f.StdFilterSpec;
+                fld.StdMia = f.StdMia ? 1 : 0;
+                fld.ListFill = f.ListFill;
+                fld.NoClear = f.NoClear;
+                fld.IsMerge = f.IsMerge;
+                fld.MergeDependFld = f.MergeDependFld;
+                fld.multiSelList = f.MultiSel;
+                fld.m_oFldStdList = f.FldStdList;
+                fld.opCondSpec = f.OpCondSpec;
+                fld.m_oFldIdBinds = f.FldIdBinds;
+                fld.PropBinds = f.PropBinds;
+                fld.isUrl = f.IsUrl;
+                fld.Is2dBarcode = f.Is2dBarcode;
+                fld.IsSignature = f.IsSignature;
+                fld.InputFingerPrint = f.InputFingerPrint;
+                fld.RtnTypeOnFpMatched = f.RtnTypeOnFpMatched;
+                fld.RtnOnFpMatched = f.RtnOnFpMatched;
+                fld.RtnOnFpMatchFail = f.RtnOnFpMatchFail;
+                fld.ScopeOfFpMatch = f.ScopeOfFpMatch;
+                fld.RtfIdForFpMatch = f.RtfIdForFpMatch;
+                fld.FldMeanForFpMatch = f.FldMeanForFpMatch;
+                fld.SpecialBaseType = (int)f.SpecialBaseType;
+                fld.stdName = f.StdName;
+                fld.stdObject = null;
+                fld.l = f.L;
+                fld.sheetId = f.SheetId;
+                fld.Rng0.SetRng(f.Rf, f.Cf, f.Rt, f.Ct, f.SheetId);
+                fld.Rng.SetRng(f.Rf, f.Cf, f.Rt, f.Ct, f.SheetId);
+                if (minRf == 0 || f.Rf < minRf) minRf = f.Rf;
+                if (minCf == 0 || f.Cf < minCf) minCf = f.Cf;
+                if (f.Rt > maxRf) maxRf = f.Rt;
+                if (f.Ct > maxCf) maxCf = f.Ct;
+                xlTab.AddFld(fld);
+                Pubfunc.f_appItemToList(fld.LocalName, ref sFlds, ",");
+            }
+            xlTab.FldsList = sFlds;
+            xlTab.Rng0.SetRng(minRf, minCf, maxRf, maxCf, xlTab.SheetId);
+            xlTab.Rng.SetRng(minRf, minCf, maxRf, maxCf, xlTab.SheetId);
+            if (bModifyHeadTab && headMark == 1) xlTab.RecNum0 = maxRf - minRf + 1;
+            else if (bModifyHeadTab && headMark == 2) xlTab.RecNum0 = maxCf - minCf + 1;
+            else if (xlTab.Style == CESEnum_TabStyle.simple) xlTab.RecNum0 = 1;
+            xlTab.RecNum = xlTab.RecNum0;
+        }
+
+        /// <summary>A table is required when the template marks it so and one of its fields is authorised ("*": all are).</summary>
+        private static bool TableRequired_(ESRtTable ESTab, string fldsHasAuth)
+        {
+            if (!ESTab.Required) return false;
+            if (fldsHasAuth == "*") return true;
+            foreach (ESRtField f in ESTab.Fields)
+                if (Pubfunc.f_itemExists(f.Id.ToString(), fldsHasAuth, ",")) return true;
+            return false;
+        }
+
+        /// <summary>
+        /// After the database work, the fields' ranges and edit styles as the client's template XML (ts/f) holds
+        /// them; a row table takes its rows, a column table its columns, from its first field met.
+        /// </summary>
+        private void AdjustXlDtRngFromXml()
+        {
+            if (m_oTabs.Count == 0 || moTsNode == null) return;
+            string strLocalName = "";
+            foreach (XmlElement fldNd in moTsNode.GetElementsByTagName("f"))
+            {
+                XlField fld = m_oTabs.GetFld(fldNd.GetAttribute("i"));
+                fld.Rng.SetRng(Util.GetAttributeInt(fldNd, "r1", 0), Util.GetAttributeInt(fldNd, "c1", 0), Util.GetAttributeInt(fldNd, "r2", 0), Util.GetAttributeInt(fldNd, "c2", 0));
+                fld.EditStyle = (editStyle)Util.GetAttributeInt(fldNd, "s", 0);
+                XlTable tbl = fld.Parent;
+                if (Pubfunc.f_itemExists(tbl.LocalName, strLocalName, ",")) continue;
+                Pubfunc.f_appItemToList(tbl.LocalName, ref strLocalName, ",");
+                if (tbl.Style == CESEnum_TabStyle.byRow)
+                {
+                    tbl.Rng.r1 = fld.Rng.r1;
+                    tbl.Rng.r2 = fld.Rng.r2;
+                    tbl.RecNum = tbl.Rng.r2 - tbl.Rng.r1 + 1;
+                }
+                else if (tbl.Style == CESEnum_TabStyle.byCol)
+                {
+                    tbl.Rng.c1 = fld.Rng.c1;
+                    tbl.Rng.c2 = fld.Rng.c2;
+                    tbl.RecNum = tbl.Rng.c2 - tbl.Rng.c1 + 1;
+                }
+            }
         }
 
         /// <summary>
@@ -427,7 +561,7 @@ namespace EsWeb.Utility.ESWebCore
 
                         if (lockFlds.Length > 0)
                         {
-                            fldLockFlag = f_itemExists(fldName, lockFlds);
+                            fldLockFlag = Pubfunc.f_itemExists(fldName, lockFlds);
                         }
                         else
                         {

@@ -132,7 +132,7 @@ namespace EsWeb.Utility.ESWebCore
                     if (session == null)
                         return;
                     st.loginInfo.sesId = session.Id;
-                    st.loginInfo.appNo = (int)CESEnum_AppId.aidEntrySys;
+                    st.loginInfo.appNo = (int)CESEnum_AppNo.Web;
                     st.loginInfo.loginType = CESEnum_LoginType.logUnknow;
                     st.db = session.Db;
                     st.loginInfo.userId = session.UserId;

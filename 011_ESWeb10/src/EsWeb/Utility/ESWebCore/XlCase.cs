@@ -1015,6 +1015,15 @@ namespace EsWeb.Utility.ESWebCore
             set { m_rng = value; }
         }
         public EsWeb.Models.editStyle EditStyle;
+        /// <summary>Whether the field is edited, locked, hidden, or hidden and not sent, by its edit style.</summary>
+        public CESEnum_CanEditType canEdit
+        {
+            get
+            {
+                return EditStyle >= 0 ? CESEnum_CanEditType.edit : EditStyle == EsWeb.Models.editStyle.DisplayNone ? CESEnum_CanEditType.hideAndNtsend
+                    : EditStyle <= EsWeb.Models.editStyle.hiddenV ? CESEnum_CanEditType.hidden : CESEnum_CanEditType.notEdit;
+            }
+        }
         public ESRtFldStds m_oFldStdList;
         public string opCondSpec;
         public ESRtFldStdBindList m_oFldIdBinds;

@@ -24,7 +24,7 @@ namespace EsWeb.Utility.ESWebCore
                 IDBAccessor dba1 = DBHelper.CreateDba2Local(key, "");
 
                 //是否需要生成本地结构
-                if (st.assigned != (int)CESEnum_TempFileAssigned.Comm && !string.IsNullOrEmpty(st.db))
+                if (st.assigned != 0 && !string.IsNullOrEmpty(st.db))
                 {
                     //现场生成结构
                     cESM mdb = new cESM();
@@ -57,7 +57,7 @@ namespace EsWeb.Utility.ESWebCore
 
 
                 //是否需要初始化本地结构
-                if (st.assigned != (int)CESEnum_TempFileAssigned.Comm && !string.IsNullOrEmpty(st.db))
+                if (st.assigned != 0 && !string.IsNullOrEmpty(st.db))
                 {
                     // Structure is created only when the local database has no tables at all, so
                     // an existing one is never rebuilt or extended.
@@ -294,7 +294,7 @@ namespace EsWeb.Utility.ESWebCore
                     var id = node.GetAttribute("i");
                     // Table entries are keyed "T" plus the XML "i" attribute; a table unknown to
                     // the local layout is skipped.
-                    var t = rts["T" + id];
+                    var t = rts.Item("T" + id);
                     if (t == null) continue;
                     if (t.Style == CESEnum_TabStyle.byRow)
                     {
