@@ -1,7 +1,8 @@
 #!/bin/sh
 # Starts EsWeb (build it first: dotnet build 050_EsWeb/src/EsWeb.csproj): fastcgi-mono-server4 serves this folder
 # (the web root: Global.asax, Web.config, bin/) on 127.0.0.1:$ESWEB_FCGI_PORT (default 9085), and nginx passes http://127.0.0.1:$ESWEB_PORT
-# (default 8085) to it. Debian's xsp4 stops at start on this Mono (see README). Stop with: start-esweb.sh stop
+# (default 8085) to it. Debian's xsp4 stops at start on this Mono (see README). The native stand-ins in bin
+# (libkernel32.so) are found through LD_LIBRARY_PATH, as ASP.NET runs shadow copies. Stop with: start-esweb.sh stop
 set -e
 ROOT=$(cd "$(dirname "$0")" && pwd)
 PORT=${ESWEB_PORT:-8085}
@@ -34,7 +35,7 @@ http {
     }
 }
 NGINX
-MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:$FCGI \
+LD_LIBRARY_PATH="$ROOT/bin" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:$FCGI \
     /printlog=True /loglevels=Standard /logfile="$RUN/fastcgi.log" > "$RUN/fastcgi.out" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 sleep 2

@@ -1,0 +1,149 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Net.Http;
+using System.Security.Cryptography;
+using System.Text;
+using CLDBCommon;
+using ES_Pub_Functions;
+using Lorsario.Zenvaro.Core;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>
+    /// ESSystem and an application database made by the core's database tools (schemas of ESMasterDB, filled with
+    /// the scripts ESSystem.ini and ESApp.ini list), the application registered in ES_Application with a web API
+    /// key in its ES_WebApiSetting, and a copy of the site started on them through start-esweb.sh.
+    /// </summary>
+    public class Site : IDisposable
+    {
+        public const string AppDb = "esweb_app";
+        public const int AppId = 904;
+        public const string AppKey = "esweb-tests", AppSecret = "secret";
+        public const string Url = "http://127.0.0.1:8095/";
+        public const string ServiceUser = "caller", ServicePassword = "pw";
+        public readonly CESTypeConnState Sys;
+        readonly string m_run, m_root, m_script;
+
+        public Site()
+        {
+            Sys = DBHelper.GetConnBeforeLogin("127.0.0.1", 7777, "ESSystem", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini"));
+            if (Dba("postgres").ExecQuery("select 1 from pg_database where datname = 'esmasterdb'").rowCount == 0)
+                Exec(Dba("postgres"), "create database ESMasterDB");
+            IDBM20 idbm = IDBMFactory.CreateIDBM(DBMSTypes.dmOpenGauss, Sys);
+            Create(idbm, "ESSystem", "ESSystem.ini");
+            Create(idbm, AppDb, "ESApp.ini");
+            Exec(Dba("ESSystem"), string.Format("insert into ES_Application (Db, AppId, AppName, CreTime) values ('{0}', {1}, '{0}', localtimestamp)", AppDb, AppId));
+            Exec(Dba(AppDb), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values (1, 'tests', 1, '"
+                + AppKey + "', '" + AppSecret + "', '', 'AddUser,UpdateUser,DeleteUser,DisableUser,EnableUser,GetToDoList,GetQryData,GetReportData,NewCase')");
+
+            string repo = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(repo, "Backend.sln"))) repo = Path.GetDirectoryName(repo);
+            m_run = Path.Combine(Path.GetTempPath(), "esweb-test-" + Guid.NewGuid().ToString("N").Substring(0, 8));
+            m_root = Path.Combine(m_run, "site");
+            Directory.CreateDirectory(m_run);
+            using (var p = Process.Start("cp", "-a \"" + Path.Combine(repo, "050_EsWeb", "src") + "\" \"" + m_root + "\"")) p.WaitForExit();
+            File.WriteAllText(Path.Combine(m_root, "WebServiceConfig.config"), "<Config enableWebService=\"1\"><Security enableUserAuthentication=\"1\"><Users><User name=\""
+                + ServiceUser + "\" password=\"" + ServicePassword + "\" /></Users></Security></Config>");
+            m_script = Path.Combine(m_root, "start-esweb.sh");
+            Run("");
+        }
+
+        void Create(IDBM20 idbm, string db, string iniFile)
+        {
+            Exec(Dba("ESMasterDB"), "drop schema if exists " + db + " cascade");
+            Assert.True(idbm.CreateDB(db, ""), idbm.ErrDescription);
+            string dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DBScripts");
+            foreach (string name in File.ReadAllLines(Path.Combine(dir, iniFile)))
+                if (name.Trim() != "") idbm.ExecScriptFile(db, Path.Combine(dir, "openGauss", name.Trim() + ".sql"), Sys.uid, Sys.pwd);
+        }
+
+        public IDBAccessor Dba(string db = AppDb)
+        {
+            CESTypeConnState st = Sys;
+            st.db = db;
+            return DBHelper.CreateDba(st);
+        }
+
+        public static void Exec(IDBAccessor dba, string sql)
+        {
+            Assert.True(dba.ExecSql(ref sql), dba.errDescription);
+            dba.CommitTrans();
+        }
+
+        /// <summary>The first value of a query in the application database (null when there is no row).</summary>
+        public object Scalar(string sql)
+        {
+            using (var rs = Dba().ExecQuery(sql))
+                return rs.eof ? null : rs.get_fields(0);
+        }
+
+        void Run(string arg)
+        {
+            var psi = new ProcessStartInfo("/bin/sh", m_script + " " + arg) { UseShellExecute = false, RedirectStandardOutput = true };
+            psi.EnvironmentVariables["ESWEB_PORT"] = "8095";
+            psi.EnvironmentVariables["ESWEB_FCGI_PORT"] = "9095";
+            psi.EnvironmentVariables["ESWEB_RUN"] = m_run;
+            using (var p = Process.Start(psi))
+            {
+                p.StandardOutput.ReadToEnd();
+                p.WaitForExit();
+            }
+        }
+
+        public HttpClient Client()
+        {
+            return new HttpClient { BaseAddress = new Uri(Url), Timeout = TimeSpan.FromMinutes(3) };
+        }
+
+        public static string Md5(string s)
+        {
+            using (var md5 = MD5.Create())
+                return BitConverter.ToString(md5.ComputeHash(Encoding.UTF8.GetBytes(s))).Replace("-", "");
+        }
+
+        public static string Now()
+        {
+            return DateTimeOffset.UtcNow.ToUnixTimeSeconds().ToString();
+        }
+
+        /// <summary>The web API's GetToken with the configured key and a signature of it (AppKey, timestamp, AppSecret).</summary>
+        public JObject GetToken(string appKey = AppKey, string timestamp = null, string secret = AppSecret)
+        {
+            timestamp = timestamp ?? Now();
+            using (var c = Client())
+                return JObject.Parse(c.GetStringAsync("api/GetToken?AppKey=" + appKey + "&Timestamp=" + timestamp + "&Sign=" + Md5(appKey + timestamp + secret)).Result);
+        }
+
+        /// <summary>A web API call as a caller makes it: a fresh token, the signed headers, the request as JSON.</summary>
+        public JObject Call(string action, object request, string token = null)
+        {
+            token = token ?? (string)GetToken()["access_token"];
+            string ts = Now();
+            using (var c = Client())
+            {
+                var req = new HttpRequestMessage(HttpMethod.Post, "api/" + action);
+                req.Headers.Add("AppKey", AppKey);
+                req.Headers.Add("ESServer_access_token", token);
+                req.Headers.Add("Timestamp", ts);
+                req.Headers.Add("Sign", Md5(AppKey + AppSecret + token + ts));
+                req.Content = new StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json");
+                return JObject.Parse(c.SendAsync(req).Result.Content.ReadAsStringAsync().Result);
+            }
+        }
+
+        public void Dispose()
+        {
+            Run("stop");
+            Directory.Delete(m_run, true);
+        }
+    }
+
+    /// <summary>One started site for all the tests.</summary>
+    [CollectionDefinition("site")]
+    public class SiteCollection : ICollectionFixture<Site> { }
+}
