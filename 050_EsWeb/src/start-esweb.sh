@@ -25,6 +25,7 @@ http {
     client_max_body_size 100m;
     server {
         listen 127.0.0.1:$PORT;
+        underscores_in_headers on;
         location / {
             include /etc/nginx/fastcgi_params;
             fastcgi_param PATH_INFO "";

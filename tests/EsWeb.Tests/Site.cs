@@ -75,6 +75,40 @@ namespace EsWeb.Tests
             dba.CommitTrans();
         }
 
+        /// <summary>
+        /// A template (with one created data table of one text field) as the designer makes it, which the web API
+        /// key may call.
+        /// </summary>
+        public cTmp NewTemplate(string name)
+        {
+            CESTypeConnState st = Sys;
+            st.db = AppDb;
+            st.loginInfo.userId = 1;
+            st.loginInfo.userLogin = "admin";
+            st.loginInfo.userName = "admin";
+            st.loginInfo.appId = AppId;
+            cTmpRepo tr = new cTmpRepo();
+            tr.Connect(st, "", "");
+            cTmp t = new cTmp();
+            t.Name = name;
+            t.No = name;
+            Assert.True(tr.Add(ref t, ""), tr.ErrDescription);
+            ESRtTableRepo rr = new ESRtTableRepo();
+            rr.Connect(st, "", "");
+            ESRtTable table = new ESRtTable();
+            table.Name = name + "_t";
+            table.RtId = t.RtId;
+            ESRtField f = new ESRtField();
+            f.Name = "Item";
+            f.BaseType = CESEnum_BaseType.esBaseTypeString;
+            f.L = 50;
+            f.RtId = t.RtId;
+            table.Fields.Add(f);
+            Assert.True(rr.Add(ref table, true), rr.ErrDescription);
+            Exec(Dba(), "update ES_WebApiSetting set AllowObjIds = AllowObjIds || '," + t.ObjId + "'");
+            return t;
+        }
+
         /// <summary>The first value of a query in the application database (null when there is no row).</summary>
         public object Scalar(string sql)
         {

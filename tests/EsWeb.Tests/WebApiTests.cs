@@ -1,3 +1,4 @@
+using System;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -14,12 +15,110 @@ namespace EsWeb.Tests
             m_site = site;
         }
 
+        static string Unique(string prefix)
+        {
+            return prefix + Guid.NewGuid().ToString("N").Substring(0, 8);
+        }
+
+        void AssertOk(JObject r)
+        {
+            Assert.True((int?)r["errcode"] == 0, r.ToString());
+        }
+
+        string AddUser()
+        {
+            string login = Unique("api");
+            AssertOk(m_site.Call("AddUser", new { userLogin = login, userName = "Name " + login, mobilePhone = "13800000000", email = login + "@example.com" }));
+            return login;
+        }
+
         [Fact]
         public void GetTokenGivesATokenStoredForTheKey()
         {
             JObject r = m_site.GetToken();
             Assert.Equal(0, (int)r["errcode"]);
             Assert.Equal((string)r["access_token"], m_site.Scalar("select Token from ES_WebApiSetting where AppKey = 'esweb-tests'"));
+        }
+
+        [Fact]
+        public void AddUserSavesTheUser()
+        {
+            string login = AddUser();
+            Assert.Equal(login + "@example.com", m_site.Scalar("select Email from ES_User where UserLogin = '" + login + "'"));
+        }
+
+        [Fact]
+        public void UpdateUserChangesItsData()
+        {
+            string login = AddUser();
+            AssertOk(m_site.Call("UpdateUser", new { userLogin = login, userName = "Renamed " + login, email = "new@example.com" }));
+            Assert.Equal("new@example.com", m_site.Scalar("select Email from ES_User where UserLogin = '" + login + "'"));
+        }
+
+        [Fact]
+        public void DisableAndEnableUserSetItsState()
+        {
+            string login = AddUser();
+            AssertOk(m_site.Call("DisableUser", new { userLogin = login }));
+            Assert.NotEqual(0, Convert.ToInt32(m_site.Scalar("select AccState from ES_User where UserLogin = '" + login + "'")));
+            AssertOk(m_site.Call("EnableUser", new { userLogin = login }));
+            Assert.Equal(0, Convert.ToInt32(m_site.Scalar("select AccState from ES_User where UserLogin = '" + login + "'")));
+        }
+
+        [Fact]
+        public void DeleteUserRemovesTheUser()
+        {
+            string login = AddUser();
+            AssertOk(m_site.Call("DeleteUser", new { userLogin = login }));
+            Assert.Null(m_site.Scalar("select UserId from ES_User where UserLogin = '" + login + "'"));
+        }
+
+        [Fact]
+        public void GetToDoListListsTheWorkItems()
+        {
+            JObject r = m_site.Call("GetToDoList", new { loginName = "admin" });
+            AssertOk(r);
+            Assert.NotNull(r["data"]);
+        }
+
+        [Fact]
+        public void GetReportDataGivesTheTemplatesRecords()
+        {
+            string name = Unique("rep");
+            m_site.NewTemplate(name);
+            JObject r = m_site.Call("GetReportData", new { rtName = name, pageSize = 10, pageNo = 1 });
+            AssertOk(r);
+            Assert.Equal(0, (int)r["total"]);
+        }
+
+        /// <summary>Creating a case goes through cESM's NewCase, which the core can't run yet (issue 4): the API answers its error.</summary>
+        [Fact]
+        public void NewCaseAnswersTheCoresError()
+        {
+            string name = Unique("new");
+            m_site.NewTemplate(name);
+            JObject r = m_site.Call("NewCase", new { rtName = name, records = new[] { new { dts = new[] { new { dtName = name + "_t", datas = new[] { new { flds = new[] { new { fldName = "Item", value = "x" } } } } } } } } });
+            Assert.NotEqual(0, (int)r["errcode"]);
+            Assert.False(string.IsNullOrEmpty((string)r["errmsg"]));
+        }
+
+        /// <summary>A query that the key's AllowObjIds doesn't list is refused.</summary>
+        [Fact]
+        public void GetQryDataRefusesAQueryTheKeyMayNotCall()
+        {
+            JObject r = m_site.Call("GetQryData", new { qryName = "no such query" });
+            Assert.Equal(112, (int)r["errcode"]);
+        }
+
+        /// <summary>The rules a call must pass: a known key, a fresh timestamp, the right signature, a live token, an action the key allows.</summary>
+        [Fact]
+        public void CallsFailingTheKeyTimestampSignatureOrTokenAreRefused()
+        {
+            Assert.Equal(101, (int)m_site.GetToken(appKey: "unknown")["errcode"]);
+            Assert.Equal(100, (int)m_site.GetToken(timestamp: DateTimeOffset.UtcNow.AddMinutes(-30).ToUnixTimeSeconds().ToString())["errcode"]);
+            Assert.Equal(103, (int)m_site.GetToken(secret: "wrong")["errcode"]);
+            Assert.Equal(105, (int)m_site.Call("GetToDoList", new { loginName = "admin" }, token: "not-a-token")["errcode"]);
+            Assert.Equal(102, (int)m_site.Call("DeleteCase", new { rtName = "x" })["errcode"]);
         }
     }
 }

@@ -419,6 +419,9 @@ namespace EsWeb.Utility
         /// </summary>
         public static string GetHeader(this HttpRequestMessage request, string name)
         {
+            // A FastCGI host hands a header on with '-' where its name has '_' (ESServer_access_token).
+            IEnumerable<string> values;
+            if (!request.Headers.TryGetValues(name, out values)) name = name.Replace('_', '-');
             return request.Headers.GetValues(name).FirstOrDefault();
         }
 
