@@ -109,6 +109,21 @@ namespace EsWeb.Tests
             return t;
         }
 
+        /// <summary>A user of the application database with the password pwd, saved as the user manager saves one.</summary>
+        public ESUser NewUser(string login, string pwd)
+        {
+            CESTypeConnState st = Sys;
+            st.db = AppDb;
+            ESUserRepo repo = new ESUserRepo();
+            repo.Connect(st, "", "");
+            ESUser u = new ESUser();
+            u.Login = login;
+            u.Name = "User " + login;
+            u.Pwd = pwd;
+            Assert.True(repo.Save(ref u), repo.ErrDescription);
+            return u;
+        }
+
         /// <summary>The first value of a query in the application database (null when there is no row).</summary>
         public object Scalar(string sql)
         {

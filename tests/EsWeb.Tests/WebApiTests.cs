@@ -91,15 +91,19 @@ namespace EsWeb.Tests
             Assert.Equal(0, (int)r["total"]);
         }
 
-        /// <summary>Creating a case goes through cESM's NewCase, which the core can't run yet (issue 4): the API answers its error.</summary>
+        /// <summary>
+        /// Creating a case goes through the web book's NewCase to cESM's CaseNew, which the core can't run yet (issue 4:
+        /// the template's local tables stand behind hidden names): the API answers the record's error from CaseNew.
+        /// </summary>
         [Fact]
         public void NewCaseAnswersTheCoresError()
         {
             string name = Unique("new");
             m_site.NewTemplate(name);
-            JObject r = m_site.Call("NewCase", new { rtName = name, records = new[] { new { dts = new[] { new { dtName = name + "_t", datas = new[] { new { flds = new[] { new { fldName = "Item", value = "x" } } } } } } } } });
+            ESUser filler = m_site.NewUser(Unique("fill"), "Pw-12345");
+            JObject r = m_site.Call("NewCase", new { rtName = name, filler = filler.Name, records = new[] { new { dts = new[] { new { dtName = name + "_t", datas = new[] { new { flds = new[] { new { fldName = "Item", value = "x" } } } } } } } } });
             Assert.NotEqual(0, (int)r["errcode"]);
-            Assert.False(string.IsNullOrEmpty((string)r["errmsg"]));
+            Assert.Contains("CaseNew", (string)r["errmsg"]);
         }
 
         /// <summary>A query that the key's AllowObjIds doesn't list is refused.</summary>

@@ -828,9 +828,8 @@ namespace EsWeb.Utility.ESWebCore
 
         private static Dictionary<CESEnum_BaseType, ESDataTypes> dataTypeDic = new Dictionary<CESEnum_BaseType, ESDataTypes>()
         {
-            { CESEnum_BaseType.esBaseTypeNum , ESDataTypes.dtInteger},
+            // A number (integer or decimal: one base type here) is kept as text, as the decimals were.
             { CESEnum_BaseType.esBaseTypeDate , ESDataTypes.dtDateTime },
-            { CESEnum_BaseType.esBaseTypeNum, ESDataTypes.dtString },
             { CESEnum_BaseType.esBaseTypeNText, ESDataTypes.dtString },
             { CESEnum_BaseType.esBaseTypeNum, ESDataTypes.dtString },
             { CESEnum_BaseType.esBaseTypeString, ESDataTypes.dtString },

@@ -1,0 +1,150 @@
+using System;
+using System.Collections.Generic;
+using System.Net.Http;
+using System.Net.WebSockets;
+using System.Text;
+using System.Threading;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>The site's other doors: the SOAP UserManage.asmx, the MCP and OAuth2 endpoints, the WebSocket push and the users' login.</summary>
+    [Collection("site")]
+    public class ServiceTests
+    {
+        readonly Site m_site;
+
+        public ServiceTests(Site site)
+        {
+            m_site = site;
+        }
+
+        /// <summary>UserManage.asmx's AddUser as a SOAP caller sends it: the header names a caller of WebServiceConfig.config.</summary>
+        string SoapAddUser(string login, string user, string password)
+        {
+            string json = JsonConvert.SerializeObject(new { esbInfo = new { instId = "1" }, requestInfo = new { UserLogin = login, UserName = "Name " + login, Email = login + "@example.com" } });
+            string soap = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\">"
+                + "<soap:Header><header xmlns=\"http://www.dormero.com/\"><User>" + user + "</User><Password>" + password + "</Password></header></soap:Header>"
+                + "<soap:Body><AddUser xmlns=\"http://www.dormero.com/\"><json>" + System.Security.SecurityElement.Escape(json) + "</json></AddUser></soap:Body></soap:Envelope>";
+            using (var c = m_site.Client())
+            {
+                var req = new HttpRequestMessage(HttpMethod.Post, "WebService/UserManage.asmx");
+                req.Content = new StringContent(soap, Encoding.UTF8, "text/xml");
+                req.Headers.Add("SOAPAction", "\"http://www.dormero.com/AddUser\"");
+                return c.SendAsync(req).Result.Content.ReadAsStringAsync().Result;
+            }
+        }
+
+        [Fact]
+        public void UserManageAddsTheUserToTheApplications()
+        {
+            string login = "ws" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string answer = SoapAddUser(login, Site.ServiceUser, Site.ServicePassword);
+            Assert.Contains("AddUserResult", answer);
+            Assert.Equal(login + "@example.com", m_site.Scalar("select Email from ES_User where UserLogin = '" + login + "'"));
+        }
+
+        [Fact]
+        public void UserManageRefusesACallerNotInItsConfiguration()
+        {
+            string login = "ws" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            SoapAddUser(login, Site.ServiceUser, "wrong");
+            Assert.Null(m_site.Scalar("select UserId from ES_User where UserLogin = '" + login + "'"));
+        }
+
+        JObject Mcp(HttpMethod method, string action, string token = null)
+        {
+            using (var c = m_site.Client())
+            {
+                var req = new HttpRequestMessage(method, "api/mcp/" + action);
+                if (token != null) req.Headers.Add("Authorization", "Bearer " + token);
+                if (method == HttpMethod.Post) req.Content = new StringContent("{}", Encoding.UTF8, "application/json");
+                return JObject.Parse(c.SendAsync(req).Result.Content.ReadAsStringAsync().Result);
+            }
+        }
+
+        /// <summary>WhoAmI with a token the site signed (its own JwtHelper) answers the token's user from the application database.</summary>
+        [Fact]
+        public void McpWhoAmIAnswersTheTokensUser()
+        {
+            string token = JwtHelper.CreateToken(new Models.McpJwtUser { sub = "admin", es_uid = 1, es_db = Site.AppDb, es_name = "admin", es_roles = new[] { "Admin" } });
+            JObject r = Mcp(HttpMethod.Get, "WhoAmI", token);
+            Assert.True((int?)r["errcode"] == 0, r.ToString());
+            Assert.Equal(Site.AppDb, (string)r["data"]["db"]);
+            Assert.True((bool)r["data"]["isAdmin"]);
+        }
+
+        /// <summary>The MCP endpoints refuse a call without a token, with a token the site didn't sign, and one of a user who doesn't exist.</summary>
+        [Fact]
+        public void McpRefusesMissingForgedAndUnknownUsersTokens()
+        {
+            Assert.Equal(200, (int)Mcp(HttpMethod.Get, "WhoAmI")["errcode"]);
+            Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", "a.b.c")["errcode"]);
+            string stranger = JwtHelper.CreateToken(new Models.McpJwtUser { sub = "nobody", es_uid = 99999, es_db = Site.AppDb });
+            Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", stranger)["errcode"]);
+        }
+
+        [Fact]
+        public void OAuth2MetadataNamesItsEndpoints()
+        {
+            using (var c = m_site.Client())
+            {
+                JObject meta = JObject.Parse(c.GetStringAsync(".well-known/oauth-authorization-server").Result);
+                Assert.EndsWith("/token", (string)meta["token_endpoint"]);
+                Assert.EndsWith("/register", (string)meta["registration_endpoint"]);
+            }
+        }
+
+        /// <summary>A client registers with a loopback redirect address and gets its client id; any other address is refused.</summary>
+        [Fact]
+        public void OAuth2RegistersALoopbackClient()
+        {
+            using (var c = m_site.Client())
+            {
+                var ok = JObject.Parse(c.PostAsync("register", new StringContent("{\"redirect_uris\":[\"http://127.0.0.1:3000/cb\"],\"client_name\":\"tests\"}", Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result);
+                Assert.False(string.IsNullOrEmpty((string)ok["client_id"]), ok.ToString());
+                var bad = JObject.Parse(c.PostAsync("register", new StringContent("{\"redirect_uris\":[\"http://example.com/cb\"]}", Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result);
+                Assert.Equal("invalid_redirect_uri", (string)bad["error"]);
+            }
+        }
+
+        /// <summary>The push channel (WebSocketConfig, port 5224): a client registers its session and is let go when it says it leaves.</summary>
+        [Fact]
+        public void WebSocketPushTakesASessionAndClosesOnLeave()
+        {
+            using (var ws = new ClientWebSocket())
+            {
+                ws.ConnectAsync(new Uri("ws://127.0.0.1:5224/"), CancellationToken.None).Wait(TimeSpan.FromSeconds(30));
+                Assert.Equal(WebSocketState.Open, ws.State);
+                ws.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes("0|ses1")), WebSocketMessageType.Text, true, CancellationToken.None).Wait();
+                ws.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes("1|ses1")), WebSocketMessageType.Text, true, CancellationToken.None).Wait();
+                var r = ws.ReceiveAsync(new ArraySegment<byte>(new byte[256]), CancellationToken.None);
+                Assert.True(r.Wait(TimeSpan.FromSeconds(30)));
+                Assert.Equal(WebSocketMessageType.Close, r.Result.MessageType);
+            }
+        }
+
+        /// <summary>
+        /// A user's login with the right password (the mobile site's, and the MCP login) reaches the licence check
+        /// (ESUserConnRepo.GetInitConn), which refuses it as a failed login (kLoginError), before any password check.
+        /// </summary>
+        [Fact]
+        public void ALoginIsRefusedByTheLicenceCheck()
+        {
+            ESUser u = m_site.NewUser("lg" + Guid.NewGuid().ToString("N").Substring(0, 8), "Pw-12345");
+            using (var c = m_site.Client())
+            {
+                var form = new FormUrlEncodedContent(new Dictionary<string, string> { { "login", JsonConvert.SerializeObject(new { Db = Site.AppDb, Uid = u.Login, Pwd = "Pw-12345" }) } });
+                JObject r = JObject.Parse(c.PostAsync("api/MbLogin/IESWebLogin", form).Result.Content.ReadAsStringAsync().Result);
+                Assert.Equal(-4, (int)r["ret"]);
+                Assert.Equal((int)CLDBCommon.CESEnum_LoginErrResult.kLoginError, (int)r["data"]["errType"]);
+            }
+            JObject m;
+            using (var c = m_site.Client())
+                m = JObject.Parse(c.PostAsync("api/mcp/GetToken", new StringContent(JsonConvert.SerializeObject(new { loginName = u.Login, pw = "Pw-12345", db = Site.AppDb }), Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result);
+            Assert.Equal(((int)CLDBCommon.CESEnum_LoginErrResult.kLoginError).ToString(), (string)m["errmsg"]);
+        }
+    }
+}
