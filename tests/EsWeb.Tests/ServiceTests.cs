@@ -86,6 +86,18 @@ namespace EsWeb.Tests
             Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", stranger)["errcode"]);
         }
 
+        /// <summary>The mobile site's settings before a login (MbLoginController.GetConfig), for the application named.</summary>
+        [Fact]
+        public void GetConfigGivesTheMobileSettingsBeforeALogin()
+        {
+            using (var c = m_site.Client())
+            {
+                JObject r = JObject.Parse(c.GetStringAsync("api/MbLogin/GetConfig?app=" + Site.AppDb).Result);
+                Assert.True((int?)r["ret"] == 0, r.ToString());
+                Assert.NotNull(r["data"]);
+            }
+        }
+
         [Fact]
         public void OAuth2MetadataNamesItsEndpoints()
         {
