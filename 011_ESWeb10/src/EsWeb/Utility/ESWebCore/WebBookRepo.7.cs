@@ -48,8 +48,8 @@ namespace EsWeb.Utility.ESWebCore
                     m_oTabs.Add(t);
                 }
                 else
-                { //1.xlStyleList的情況
-                    // A list-style report is split into three XlTable objects, built in the order
+                {
+                    // A cross table is split into three XlTable objects, built in the order
                     // 1, 2, 0, and each gets its child index. Every other style gives one table
                     // with child index -1.
                     string sChild = "1,2,0";
