@@ -106,6 +106,16 @@ namespace EsWeb.Tests
             Assert.Contains("CaseNew", (string)r["errmsg"]);
         }
 
+        /// <summary>DeleteCase looks the template's cases up by the condition; none matches, so nothing is deleted.</summary>
+        [Fact]
+        public void DeleteCaseFindsNoCaseForACondition()
+        {
+            string name = Unique("del");
+            m_site.NewTemplate(name);
+            JObject r = m_site.Call("DeleteCase", new { rtName = name, cond = new[] { new { dtName = name + "_t", fldName = "Item", value = "none", op = "=" } } });
+            Assert.Equal(110, (int)r["errcode"]);
+        }
+
         /// <summary>A query that the key's AllowObjIds doesn't list is refused.</summary>
         [Fact]
         public void GetQryDataRefusesAQueryTheKeyMayNotCall()
@@ -122,7 +132,7 @@ namespace EsWeb.Tests
             Assert.Equal(100, (int)m_site.GetToken(timestamp: DateTimeOffset.UtcNow.AddMinutes(-30).ToUnixTimeSeconds().ToString())["errcode"]);
             Assert.Equal(103, (int)m_site.GetToken(secret: "wrong")["errcode"]);
             Assert.Equal(105, (int)m_site.Call("GetToDoList", new { loginName = "admin" }, token: "not-a-token")["errcode"]);
-            Assert.Equal(102, (int)m_site.Call("DeleteCase", new { rtName = "x" })["errcode"]);
+            Assert.Equal(102, (int)m_site.Call("NewCaseByXl", new { rtName = "x" })["errcode"]);
         }
     }
 }
