@@ -510,24 +510,20 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
-    /// The tasks of the workflow of rtId (those marked deleted left out) as "ACT:TName" entries joined by ",", and in
-    /// totalRec the number of work items that have been dealt in it.
+    /// The web API's choice of a completion task: the names of the tasks of the workflow of rtId (those not
+    /// deleted), joined by ","; pId gets the workflow's process.
     /// </summary>
-    public string GetWfTasks(string rtId, ref int totalRec)
+    public string GetWfTasks(string rtId, ref int pId)
     {
-        ClearErr();
         cESParams where = new cESParams();
         where.SetText(0, "RtId", rtId);
         string result = "";
         foreach (cWfTask t in ReadTasks(where))
         {
+            pId = t.PId;
             if (!t.IfDel)
-                Pubfunc.f_appItemToList("ACT:" + t.TName, ref result);
+                Pubfunc.f_appItemToList(t.TName, ref result, ",");
         }
-        cESParams ps = new cESParams();
-        ps.SetText(0, "RtId", rtId);
-        IESRecordset rs = m_oDba.ExecQuery("select count(*) from ES_WorkItem w, ES_WfTask t where w.TId = t.TId and t.RtId = ?", ps);
-        totalRec = rs != null && !rs.eof ? Convert.ToInt32(rs.fields(0)) : 0;
         return result;
     }
 
