@@ -8,8 +8,8 @@ using Xunit;
 namespace ES_Tests
 {
     /// <summary>
-    /// What the web's forms read of a template's workflow and a case's prints: the steps of the workflow with the
-    /// number of work items dealt in it (the initial-data page warns with them), and the print log of a case.
+    /// What the web's forms read of a template's workflow and a case's prints: the steps of the workflow (the web
+    /// API's choice of a completion step), and the print log of a case.
     /// </summary>
     [Collection("ES database")]
     public class WebFormTests
@@ -35,29 +35,22 @@ namespace ES_Tests
         }
 
         [Fact]
-        public void TheWorkflowsStepsAreListedWithTheWorkItemsDealtInIt()
+        public void TheWorkflowsStepsAreListedWithoutTheDeletedOnes()
         {
             IDBAccessor dba = db.Dba();
             string rtId = db.Unique("rt");
-            int review = AddTask(dba, rtId, "Review");
+            AddTask(dba, rtId, "Review");
             AddTask(dba, rtId, "Approve");
             AddTask(dba, rtId, "Old", true);
-            int otherTask = AddTask(dba, db.Unique("rt"), "Elsewhere");
-            foreach (int tId in new[] { review, review, otherTask })
-            {
-                cESParams wi = new cESParams();
-                wi.SetText(0, "WiId", db.Unique("wi"));
-                wi.SetInt(1, "TId", tId);
-                Assert.True(dba.InsertTable("ES_WorkItem", wi), dba.errDescription);
-            }
+            AddTask(dba, db.Unique("rt"), "Elsewhere");
             dba.CommitTrans();
 
             cWorkflowRepo repo = new cWorkflowRepo();
             repo.Connect(db.Dba());
-            int total = -1;
-            string tasks = repo.GetWfTasks(rtId, ref total);
-            Assert.Equal(new[] { "ACT:Approve", "ACT:Review" }, tasks.Split(',').OrderBy(t => t));
-            Assert.Equal(2, total);
+            int pId = -1;
+            string tasks = repo.GetWfTasks(rtId, ref pId);
+            Assert.Equal(new[] { "Approve", "Review" }, tasks.Split(',').OrderBy(t => t));
+            Assert.Equal(0, pId);
         }
 
         [Fact]
