@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Net.Http
 Imports System.Text
+Imports CLDBCommon
+Imports Lorsario.Zenvaro.Core
 Imports Xunit
 
 ''' <summary>The site as its users run it: 011_ESWeb10/start-esweb10.sh (fastcgi-mono-server4 behind nginx) on port 8093,
@@ -90,6 +92,10 @@ Public Class DataQueryTests
 
     ''' <summary>Calls a web method as a caller that WebServiceConfig.xml lists; returns the answer, which must be no fault.</summary>
     Private Function AskAsListedCaller(method As String, args As String) As String
+        Return Ask(method, args, Net.HttpStatusCode.OK)
+    End Function
+
+    Private Function Ask(method As String, args As String, status As Net.HttpStatusCode) As String
         File.WriteAllText(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10", "WebServiceConfig.xml"),
             "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users><User name=""crm"" password=""s3"" /></Users></Security></WebServiceConfig>")
         Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
@@ -101,7 +107,7 @@ Public Class DataQueryTests
             req.Headers.Add("SOAPAction", """http://www.dormero.com/" & method & """")
             Dim resp = c.SendAsync(req).Result
             Dim body As String = resp.Content.ReadAsStringAsync().Result
-            Assert.True(resp.StatusCode = Net.HttpStatusCode.OK, body)
+            Assert.True(resp.StatusCode = status, body)
             Return body
         End Using
     End Function
@@ -122,5 +128,45 @@ Public Class DataQueryTests
         m_site.AppSql("insert into ES_RepCase (RcId, RtId, RcDesc, FillDate, fillUser) values ('RC1', 'RT1', 'Order of May', timestamp '2026-05-02', 1), ('RC2', 'RT1', 'Order of June', timestamp '2026-06-02', 1)")
         Dim body As String = AskAsListedCaller("GetReportsByName", "<reportName>Orders</reportName><queryParams></queryParams><outerFields></outerFields><orderBy></orderBy><perPage>1</perPage><page>2</page>")
         Assert.True(body.Contains("Order of May") AndAlso Not body.Contains("Order of June"), body)
+    End Sub
+
+    ''' <summary>GetToDoList takes its filter as query parameters: here the open work items whose description is like a pattern.</summary>
+    <Fact>
+    Public Sub TheToDoListIsFilteredByQueryParameters()
+        m_site.AppSql("insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('WT2', 0, 1, 'Admin', localtimestamp, 'Pay the invoice'), ('WT3', 0, 1, 'Admin', localtimestamp, 'Ship the parcel')")
+        m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT2', 1, 0), ('WT3', 1, 0)")
+        Dim body As String = AskAsListedCaller("GetToDoList", "<queryParams>&lt;Params&gt;&lt;Param name='WiDesc' op='like' value='Pay%' /&gt;&lt;/Params&gt;</queryParams><outerFields>WiId,WiDesc</outerFields><orderBy>WiId</orderBy>")
+        Assert.True(body.Contains("Pay the invoice") AndAlso Not body.Contains("Ship the parcel"), body)
+    End Sub
+
+    ''' <summary>GetReportData gives a case's rows of each data table of its template, the table named by the table.</summary>
+    <Fact>
+    Public Sub ACasesDataComesByItsId()
+        Dim table As ESRtTable = Nothing
+        Dim t As cTmp = m_site.NewTemplate("Deliveries", table)
+        m_site.AppSql(String.Format("insert into ES_RepCase (RcId, RtId, RcDesc, FillDate, fillUser) values ('RC3', '{0}', 'Delivery 3', localtimestamp, 1), ('RC4', '{0}', 'Delivery 4', localtimestamp, 1)", t.RtId))
+        m_site.AppSql(String.Format("insert into {0} ({1}, {2}, Item) values ('RC3', 1, 'Bolts'), ('RC4', 1, 'Nuts')", table.Name,
+            DBPub.GetSysFldName(CESEnum_SysFld.sysRcId), DBPub.GetSysFldName(CESEnum_SysFld.sysRn)))
+        Dim body As String = AskAsListedCaller("GetReportData", "<rcId>RC3</rcId>")
+        Assert.True(body.Contains("<" & table.Name) AndAlso body.Contains("Bolts") AndAlso Not body.Contains("Nuts"), body)
+    End Sub
+
+    ''' <summary>The templates a login may create a case from are those where a right of the user grants C.</summary>
+    <Fact>
+    Public Sub TheTemplatesALoginMayCreateCasesFromAreListed()
+        Dim table As ESRtTable = Nothing
+        Dim fill As cTmp = m_site.NewTemplate("Invoices", table)
+        Dim readOnly_ As cTmp = m_site.NewTemplate("Budgets", table)
+        m_site.AppSql(String.Format("insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R, C) values ({0}, {0}, 1, 0, 1, 1), ({1}, {1}, 1, 0, 1, 0)", fill.ObjId, readOnly_.ObjId))
+        Dim body As String = AskAsListedCaller("GetCanNewCaseTmpListByLoginName", "<loginName>Admin</loginName>")
+        Assert.True(body.Contains("<RtName>Invoices</RtName>") AndAlso Not body.Contains("Budgets"), body)
+    End Sub
+
+    ''' <summary>What the service can't answer comes back as a fault: an unknown case, an unknown login, a filter on a field outside the list.</summary>
+    <Fact>
+    Public Sub UnknownCasesLoginsAndFieldsAreRefused()
+        Assert.Contains("soap:Fault", Ask("GetReportData", "<rcId>RCX</rcId>", Net.HttpStatusCode.InternalServerError))
+        Assert.Contains("soap:Fault", Ask("GetCanNewCaseTmpListByLoginName", "<loginName>nobody</loginName>", Net.HttpStatusCode.InternalServerError))
+        Assert.Contains("soap:Fault", Ask("GetToDoList", "<queryParams>&lt;Params&gt;&lt;Param name='Secret' value='1' /&gt;&lt;/Params&gt;</queryParams><outerFields></outerFields><orderBy></orderBy>", Net.HttpStatusCode.InternalServerError))
     End Sub
 End Class

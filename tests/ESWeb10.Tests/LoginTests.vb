@@ -33,6 +33,24 @@ Public Class AppSite
         Exec(Dba(m_sys, AppDb), sql)
     End Sub
 
+    ''' <summary>A template with one created data table of one text field Item, as the designer makes them.</summary>
+    Public Function NewTemplate(name As String, ByRef table As ESRtTable) As cTmp
+        Dim st As CESTypeConnState = m_sys
+        st.db = AppDb
+        st.loginInfo.userId = 1
+        st.loginInfo.userName = "Admin"
+        Dim tr As New cTmpRepo()
+        tr.Connect(st, "", "")
+        Dim t As New cTmp With {.Name = name, .No = name}
+        Assert.True(tr.Add(t, ""), tr.ErrDescription)
+        Dim rr As New ESRtTableRepo()
+        rr.Connect(st, "", "")
+        table = New ESRtTable With {.Name = "esweb10_" & name.ToLower(), .RtId = t.RtId}
+        table.Fields.Add(New ESRtField With {.Name = "Item", .BaseType = CESEnum_BaseType.esBaseTypeString, .L = 50, .RtId = t.RtId})
+        Assert.True(rr.Add(table, True), rr.ErrDescription)
+        Return t
+    End Function
+
     Private Shared Sub Create(idbm As IDBM20, sys As CESTypeConnState, db As String, iniFile As String)
         Exec(Dba(sys, "ESMasterDB"), "drop schema if exists " & db & " cascade")
         Assert.True(idbm.CreateDB(db, ""), idbm.ErrDescription)

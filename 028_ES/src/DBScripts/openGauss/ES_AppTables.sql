@@ -3621,7 +3621,7 @@ left join ES_Tmp j1 on j1.rtid = a.rtid
 -- standard. The code names no source for D, TimeFmt, OpCondSpec, SpecialBaseType, IsUrl, FileSizeLimit, FileExt,
 -- Is2dBarcode, IsSignature, IsOCR, LocType, IgnoreChar, AutoCompress, StdBuiltInId, AutoIdGen, StdMia; NULL here.
 create or replace view ES_v_Rtfs as
-select a.*, f.DtId, j2.RealName, j3.RtName, j2.DtName, j2.State, j1.StdName, f.DataType, f.FldName, f.FldNo, f.BaseType, f.InnerType,
+select a.*, f.DtId, f.RealName, j3.RtName, j2.DtName, j2.State, j1.StdName, f.DataType, f.FldName, f.FldNo, f.BaseType, f.InnerType,
     cast(f.IsIdentity as int) as IsIdentity, cast(f.IfPk as int) as IfPk, f.PicType, f.L, cast(null as int) as D, t.Style, f.DataEncrypt,
     f.IsVirtual, f.DataDecrypt, cast(null as int) as TimeFmt, cast(null as varchar(3000)) as OpCondSpec, cast(null as int) as SpecialBaseType,
     cast(null as int) as IsUrl, cast(null as varchar) as FileSizeLimit, cast(null as varchar) as FileExt, cast(null as int) as Is2dBarcode,
@@ -3894,6 +3894,16 @@ from ES_RepCase c
 left join ES_Tmp p on p.rtid = c.rtid
 left join ES_User f on f.userid = c.fillUser
 left join ES_User l on l.userid = c.LstFiller
+;
+-- ES_v_TmpAclUser: a user's rights on a template, a row for each right (ES_Acl) granted to the user or to one of the
+-- user's roles. The code names no source for W, Oper, Dgn; NULL here.
+create or replace view ES_v_TmpAclUser as
+select t.RtId, a.RoleId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.C, a.U, a.D, a.Prt, a.SaveLocal, a.Export, a.InitData,
+    a.DeleteDetails, a.InitPic, a.CanWatchWfProc, a.RelaDoc, a.Lock, a.UnLock, cast(null as int) as W, cast(null as int) as Oper,
+    cast(null as int) as Dgn
+from ES_Acl a
+join ES_Tmp t on t.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
 ;
 create or replace view ES_v_Witodo as
 select t.WiId, t.UserId, u.UserName, u.AccState, u.Email, u.OrdNum
