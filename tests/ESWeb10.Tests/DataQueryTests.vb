@@ -39,6 +39,17 @@ Public Class Site
         End Using
     End Sub
 
+    ''' <summary>The named inputs of a page's form with their values (unchecked boxes left out), as a browser posts them back.</summary>
+    Public Shared Function FormFields(page As String) As Dictionary(Of String, String)
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(page, "<input[^>]*>")
+            Dim name = Text.RegularExpressions.Regex.Match(m.Value, "name=""([^""]*)""")
+            Dim value = Text.RegularExpressions.Regex.Match(m.Value, "value=""([^""]*)""")
+            If name.Success AndAlso Not m.Value.Contains("type=""checkbox""") Then form(name.Groups(1).Value) = If(value.Success, Net.WebUtility.HtmlDecode(value.Groups(1).Value), "")
+        Next
+        Return form
+    End Function
+
     Public Function Client() As HttpClient
         Return New HttpClient() With {.BaseAddress = New Uri(Url), .Timeout = TimeSpan.FromMinutes(3)}
     End Function

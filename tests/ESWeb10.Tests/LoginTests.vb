@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net.Http
-Imports System.Text.RegularExpressions
 Imports CLDBCommon
 Imports ES_Pub_Functions
 Imports Lorsario.Zenvaro.Core
@@ -32,6 +31,16 @@ Public Class AppSite
     Public Sub AppSql(sql As String)
         Exec(Dba(m_sys, AppDb), sql)
     End Sub
+
+    ''' <summary>Runs SQL in ESSystem.</summary>
+    Public Sub SysSql(sql As String)
+        Exec(Dba(m_sys, "ESSystem"), sql)
+    End Sub
+
+    ''' <summary>The number of rows a query of the application database gives.</summary>
+    Public Function AppRows(sql As String) As Integer
+        Return Dba(m_sys, AppDb).ExecQuery(sql).rowCount
+    End Function
 
     ''' <summary>A template with one created data table of one text field Item, as the designer makes them.</summary>
     Public Function NewTemplate(name As String, ByRef table As ESRtTable) As cTmp
@@ -85,10 +94,7 @@ Public Class LoginTests
     Public Sub TheLoginIsRefusedByTheLicenceCheck()
         Using c = m_site.Client()
             Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/ESWebIndex.aspx").Result
-            Dim form As New Dictionary(Of String, String)
-            For Each m As Match In Regex.Matches(page, "<input[^>]*name=""(__\w+)""[^>]*value=""([^""]*)""")
-                form(m.Groups(1).Value) = Net.WebUtility.HtmlDecode(m.Groups(2).Value)
-            Next
+            Dim form As Dictionary(Of String, String) = Site.FormFields(page)
             form("txtServerName") = "127.0.0.1"
             form("txtDB") = AppSite.AppDb
             form("txtUid") = "admin"
@@ -97,5 +103,45 @@ Public Class LoginTests
             Dim answer As String = c.PostAsync("ESWeb10/ESWeb10/ESWebIndex.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
             Assert.Matches("id=""lblStatus""[^>]*>[^<]*no licence is registered", answer)
         End Using
+    End Sub
+End Class
+
+''' <summary>The pages a browser opens before a login: the application's notices and the request for an account.</summary>
+<Collection("site")>
+Public Class PagesBeforeLoginTests
+    Private ReadOnly m_site As AppSite
+
+    Public Sub New(site As AppSite)
+        m_site = site
+    End Sub
+
+    ''' <summary>noticeList.aspx lists the application's notices that are still valid (ESSystem's ES_Notice, by the application's database).</summary>
+    <Fact>
+    Public Sub TheApplicationsValidNoticesAreListed()
+        m_site.SysSql("delete from ES_Notice where AppId = " & AppSite.AppId)
+        m_site.SysSql(String.Format("insert into ES_Notice (Id, AppId, Title, NoticeType, ValidDays, CreTime) values ('N1', {0}, 'Office closed on Friday', 0, 10, localtimestamp), ('N2', {0}, 'Last year''s outage', 0, -1, localtimestamp)", AppSite.AppId))
+        Using c = m_site.Client()
+            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/noticeList.aspx?svr=127.0.0.1&app=" & AppSite.AppDb).Result
+            Assert.True(page.Contains("Office closed on Friday") AndAlso Not page.Contains("outage"), page)
+        End Using
+    End Sub
+
+    ''' <summary>main_userreqN.aspx registers the account that a visitor asks for, waiting for an administrator's audit; a login that is taken is refused.</summary>
+    <Fact>
+    Public Sub AnAccountRequestWaitsForAuditAndATakenLoginIsRefused()
+        For i As Integer = 1 To 2
+            Using c = m_site.Client()
+                Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb).Result)
+                form("txtName") = "Jane Roe"
+                form("txtLogin") = "jroe"
+                form("txtPwd") = "s3cret"
+                form("btnSubmit") = "OK"
+                form.Remove("btnReset")
+                form.Remove("btnBack")
+                Dim resp = c.PostAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb, New FormUrlEncodedContent(form)).Result
+                Assert.True(resp.IsSuccessStatusCode, resp.Content.ReadAsStringAsync().Result)
+            End Using
+            Assert.Equal(1, m_site.AppRows("select 1 from ES_User where UserLogin = 'jroe' and AccState = " & CInt(CESEnum_AccState.waitAudit)))
+        Next
     End Sub
 End Class

@@ -513,10 +513,11 @@ select a.*, j1.DeptId, j1.UserName, cast(null as varchar) as LoginTypeDesc, cast
 from ES_LoginLog a
 left join ES_User j1 on j1.userid = a.userid
 ;
--- ES_v_Notice: the code names no source for Db; NULL here.
+-- ES_v_Notice: each notice with its application's database.
 create or replace view ES_v_Notice as
-select a.*, cast(null as varchar) as Db
+select a.*, j1.Db
 from ES_Notice a
+left join ES_Application j1 on j1.AppId = a.AppId
 ;
 create or replace view ES_v_SesLog as
 select a.*, j1.AppName, j1.Alias as AppAlias, j1.Db
