@@ -126,22 +126,48 @@ Public Class PagesBeforeLoginTests
         End Using
     End Sub
 
+    ''' <summary>notice1.aspx, where the list links to, shows a valid notice's title and text, and nothing of an expired one.</summary>
+    <Fact>
+    Public Sub ANoticeIsShownUnlessExpired()
+        m_site.SysSql("delete from ES_Notice where Id in ('N3', 'N4')")
+        m_site.SysSql(String.Format("insert into ES_Notice (Id, AppId, Title, Content, NoticeType, ValidDays, CreTime) values ('N3', {0}, 'Stocktaking', 'The store counts on Monday', 0, 10, localtimestamp), ('N4', {0}, 'Old stocktaking', 'Counted last year', 0, -1, localtimestamp)", AppSite.AppId))
+        Using c = m_site.Client()
+            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/notice1.aspx?id=N3&DB=" & AppSite.AppDb).Result
+            Assert.True(page.Contains("Stocktaking") AndAlso page.Contains("The&nbspstore&nbspcounts&nbspon&nbspMonday"), page)
+            Assert.DoesNotContain("Counted", c.GetStringAsync("ESWeb10/ESWeb10/notice1.aspx?id=N4&DB=" & AppSite.AppDb).Result)
+        End Using
+    End Sub
+
+    ''' <summary>getImgCode.aspx draws the login's verification code as a picture that the browser then loads.</summary>
+    <Fact>
+    Public Sub TheVerificationCodeIsDrawnAsAPicture()
+        Using c = m_site.Client()
+            Dim answer As String = c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=0").Result
+            Dim img = Text.RegularExpressions.Regex.Match(answer, """isOk"":true,""oImg"":""([^""]+)""")
+            Assert.True(img.Success, answer)
+            Dim picture As Byte() = c.GetByteArrayAsync("ESWeb10/" & img.Groups(1).Value).Result
+            Assert.Equal("GIF", Text.Encoding.ASCII.GetString(picture, 0, 3))
+        End Using
+    End Sub
+
     ''' <summary>main_userreqN.aspx registers the account that a visitor asks for, waiting for an administrator's audit; a login that is taken is refused.</summary>
     <Fact>
     Public Sub AnAccountRequestWaitsForAuditAndATakenLoginIsRefused()
+        Dim login As String = "jroe" & DateTime.Now.ToString("HHmmss")
         For i As Integer = 1 To 2
             Using c = m_site.Client()
                 Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb).Result)
                 form("txtName") = "Jane Roe"
-                form("txtLogin") = "jroe"
+                form("txtLogin") = login
                 form("txtPwd") = "s3cret"
                 form("btnSubmit") = "OK"
                 form.Remove("btnReset")
                 form.Remove("btnBack")
                 Dim resp = c.PostAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb, New FormUrlEncodedContent(form)).Result
-                Assert.True(resp.IsSuccessStatusCode, resp.Content.ReadAsStringAsync().Result)
+                Dim body As String = resp.Content.ReadAsStringAsync().Result
+                Assert.True(resp.IsSuccessStatusCode, body)
+                Assert.True(m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "' and AccState = " & CInt(CESEnum_AccState.waitAudit)) = 1, body)
             End Using
-            Assert.Equal(1, m_site.AppRows("select 1 from ES_User where UserLogin = 'jroe' and AccState = " & CInt(CESEnum_AccState.waitAudit)))
         Next
     End Sub
 End Class
