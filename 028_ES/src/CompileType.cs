@@ -127,7 +127,6 @@ public enum CESEnum_BaseType : int {
     esBaseTypeFpTmp = 11,
     Attachment = esBaseTypeLink,
     AutoIncrement = esBaseTypeNum,
-    CNo = esBaseTypeString,
     Cs_BaseType_Files = esBaseTypeLink,
     DT8 = esBaseTypeDate,
     ESDT_Link = esBaseTypeLink,
@@ -145,8 +144,6 @@ public enum CESEnum_BaseType : int {
     Link = esBaseTypeLink,
     Pic = esBaseTypePic,
     PicUrl = esBaseTypePic,
-    RNo = esBaseTypeNum,
-    SNo = esBaseTypeString,
     btDate = esBaseTypeDate,
     esBase_Int = esBaseTypeNum,
     esBase_Pic = esBaseTypePic,
@@ -156,9 +153,10 @@ public enum CESEnum_BaseType : int {
     esbDate = esBaseTypeDate,
     esbNumber = esBaseTypeNum,
     esbReference = esBaseTypeLink,
-    esbReformulate = esBaseTypeString,
     esbText = esBaseTypeString,
-    esbYes = esBaseTypeNum,
+    // Base types of another version that ESWeb10's localDB keys its type maps by beside the ones above (so each
+    // its own value); no field of this version has them.
+    RNo = 101, CNo = 102, SNo = 103, esbYes = 104, esbReformulate = 105,
     // The spellings of MiviBex.BLL.
     BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
 }
