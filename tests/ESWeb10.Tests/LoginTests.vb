@@ -104,6 +104,17 @@ Public Class LoginTests
             Assert.Matches("id=""lblStatus""[^>]*>[^<]*no licence is registered", answer)
         End Using
     End Sub
+
+    ''' <summary>The login that other pages post to RequestUrl_customLogin.aspx (as their XHR does, with an xh-id header) reaches the same licence check and answers its refusal as JSON.</summary>
+    <Fact>
+    Public Sub ThePostedLoginIsRefusedByTheLicenceCheck()
+        Using c = m_site.Client()
+            Dim form As New Dictionary(Of String, String) From {{"uLogin", "admin"}, {"uPwd", "x"}, {"uDB", AppSite.AppDb}, {"uOp", "login"}}
+            c.DefaultRequestHeaders.Add("xh-id", "7")
+            Dim answer As String = c.PostAsync("ESWeb10/ESWeb10/RequestUrl_customLogin.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
+            Assert.Matches("""isOk"":false.*no licence is registered", answer)
+        End Using
+    End Sub
 End Class
 
 ''' <summary>The pages a browser opens before a login: the application's notices and the request for an account.</summary>
@@ -147,6 +158,16 @@ Public Class PagesBeforeLoginTests
             Assert.True(img.Success, answer)
             Dim picture As Byte() = c.GetByteArrayAsync("ESWeb10/" & img.Groups(1).Value).Result
             Assert.Equal("GIF", Text.Encoding.ASCII.GetString(picture, 0, 3))
+        End Using
+    End Sub
+
+    ''' <summary>The error window that a page's errWindow.errDebug opens shows the error's number and message, the message as text.</summary>
+    <Fact>
+    Public Sub TheErrorWindowShowsTheErrorAsText()
+        Using c = m_site.Client()
+            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/Main/showError.aspx?errNumber=3859&errMessage=" & Uri.EscapeDataString("Disk ""D"" & tape full")).Result
+            Assert.Contains(">3859<", page)
+            Assert.Contains("Disk &quot;D&quot; &amp; tape full", page)
         End Using
     End Sub
 

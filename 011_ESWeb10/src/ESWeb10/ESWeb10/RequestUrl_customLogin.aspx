@@ -1,0 +1,6 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.RequestUrl_customLogin" %>
+<html>
+<body>
+<form id="Form1" runat="server"></form>
+</body>
+</html>
