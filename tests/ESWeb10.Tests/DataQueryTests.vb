@@ -141,13 +141,15 @@ Public Class DataQueryTests
         Assert.True(body.Contains("Order of May") AndAlso Not body.Contains("Order of June"), body)
     End Sub
 
-    ''' <summary>GetToDoList takes its filter as query parameters: here the open work items whose description is like a pattern.</summary>
+    ''' <summary>GetToDoList takes its filter as query parameters: here the open work items whose description is like a pattern;
+    ''' dates come as yyyy-MM-dd HH:mm:ss, as the client parses them.</summary>
     <Fact>
     Public Sub TheToDoListIsFilteredByQueryParameters()
-        m_site.AppSql("insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('WT2', 0, 1, 'Admin', localtimestamp, 'Pay the invoice'), ('WT3', 0, 1, 'Admin', localtimestamp, 'Ship the parcel')")
+        m_site.AppSql("insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('WT2', 0, 1, 'Admin', timestamp '2026-05-02 08:30', 'Pay the invoice'), ('WT3', 0, 1, 'Admin', localtimestamp, 'Ship the parcel')")
         m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT2', 1, 0), ('WT3', 1, 0)")
-        Dim body As String = AskAsListedCaller("GetToDoList", "<queryParams>&lt;Params&gt;&lt;Param name='WiDesc' op='like' value='Pay%' /&gt;&lt;/Params&gt;</queryParams><outerFields>WiId,WiDesc</outerFields><orderBy>WiId</orderBy>")
+        Dim body As String = AskAsListedCaller("GetToDoList", "<queryParams>&lt;Params&gt;&lt;Param name='WiDesc' op='like' value='Pay%' /&gt;&lt;/Params&gt;</queryParams><outerFields>WiId,WiDesc,CreDate</outerFields><orderBy>WiId</orderBy>")
         Assert.True(body.Contains("Pay the invoice") AndAlso Not body.Contains("Ship the parcel"), body)
+        Assert.True(body.Contains(">2026-05-02 08:30:00<"), body)
     End Sub
 
     ''' <summary>GetReportData gives a case's rows of each data table of its template, the table named by the table.</summary>
