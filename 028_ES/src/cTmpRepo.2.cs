@@ -54,6 +54,8 @@ public partial class cTmpRepo : cBORepo
         {
             if (bo.ObjId == tbl1.GetFldValue<int>("ObjId", i))
             {                
+                // The main table (ES_BO) has no RtId: the template's id is ES_Tmp's.
+                bo.RtId = bo.RtId_0 = tbl1.GetFldValue<string>("RtId", i);
                 bo.RtNo = tbl1.GetFldValue<string>("RtNo", i);
                 bo.RtNo_0 = bo.RtNo; //用來看這個 cTmp 對象讀出來後有沒有改過 RtNo 值
                 bo.RtName = tbl1.GetFldValue<string>("RtName", i);

@@ -10,6 +10,8 @@ Imports Xunit
 Public Class Site
     Implements IDisposable
     Public Const Url As String = "http://127.0.0.1:8093/"
+    ''' <summary>The page of another program that the site's RequestMainURL setting lets link into it.</summary>
+    Public Const Referrer As String = "http://portal.test/start.aspx"
     Public ReadOnly Root As String
     Private ReadOnly m_script As String, m_run As String
 
@@ -25,6 +27,8 @@ Public Class Site
         Using p = Process.Start("cp", "-a """ & Path.Combine(root, "011_ESWeb10", "src") & """ """ & Me.Root & """")
             p.WaitForExit()
         End Using
+        Dim config As String = Path.Combine(Me.Root, "web.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=""RequestMainURL"" value=""" & Referrer & """ />"))
         Run("")
     End Sub
 

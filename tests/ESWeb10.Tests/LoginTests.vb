@@ -171,6 +171,25 @@ Public Class PagesBeforeLoginTests
         End Using
     End Sub
 
+    ''' <summary>Another program's link for a new case of a template named in it (externalLink_preMain.aspx) finds the template
+    ''' and hands its id and the login on to the page's login; a link from a page that RequestMainURL doesn't list is refused.</summary>
+    <Fact>
+    Public Sub ALinkForANewCaseFindsItsTemplate()
+        Dim table As ESRtTable = Nothing
+        Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Complaints", table)
+        Dim link As String = "ESWeb10/ESWeb10/externalLink_preMain.aspx?login=admin&pwd=x&op=newcase&RepName=Complaints&DB=" & AppSite.AppDb
+        Using c = m_site.Client()
+            c.DefaultRequestHeaders.Referrer = New Uri(Site.Referrer)
+            Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync(link).Result)
+            Assert.Equal(t.RtId, form("hidrtid"))
+            Assert.Equal("admin", form("hidUserLogin"))
+        End Using
+        Using c = m_site.Client()
+            c.DefaultRequestHeaders.Referrer = New Uri("http://elsewhere.test/")
+            Assert.Equal("", Site.FormFields(c.GetStringAsync(link).Result)("hidrtid"))
+        End Using
+    End Sub
+
     ''' <summary>main_userreqN.aspx registers the account that a visitor asks for, waiting for an administrator's audit; a login that is taken is refused.</summary>
     <Fact>
     Public Sub AnAccountRequestWaitsForAuditAndATakenLoginIsRefused()
