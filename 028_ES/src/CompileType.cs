@@ -112,6 +112,8 @@ public enum CESEnum_BannerBuiltInId : int {
     NFS = 5,
     DocManage = 6,
     BI = 7,
+    View = RepCaseData, // the designer's names: the case data banner and the document query banner
+    DmQuery = DocManage,
 }
 public enum CESEnum_BaseType : int {
     esBaseTypeNum = 1,
@@ -159,6 +161,8 @@ public enum CESEnum_BaseType : int {
     RNo = 101, CNo = 102, SNo = 103, esbYes = 104, esbReformulate = 105,
     // The spellings of MiviBex.BLL.
     BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
+    // The spellings of the web's forms (ESEnum_DataType).
+    Tm = esBaseTypeDate, Txt = esBaseTypeString,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -948,6 +952,21 @@ public enum CESEnum_SysFld : int {
     sysRtId = 6,
     sysCreTime = 7,
 }
+/// <summary>
+/// The system role of a template field: the bill number and its parts, the bill sequence, the entry id, the ID and
+/// SecId; none for an ordinary field.
+/// </summary>
+public enum CESEnum_SysField : int {
+    none = 0,
+    BillNo = 1,
+    BillNoPartA = 2,
+    BillNoPartB = 3,
+    BillNoPartC = 4,
+    BillSeqNo = 5,
+    EntryId = 6,
+    ID = 7,
+    SecId = 8,
+}
 public enum CESEnum_SysFld_WebApi : int {
     sysUpdTime = 0,
     sysRcId = 1,
@@ -1073,6 +1092,10 @@ public enum CESEnum_SysOpInterval : int {
     eSysOpSendSms = 4,
     eSysOpSendMail = 5,
     eSysOpMakeNotice = 6,
+    // The query limits and the log's keep time (shown only with the feature licence).
+    DataMaxQueryRows = 7,
+    DataQueryDays = 8,
+    LogDays = 9,
 }
 /// <summary>
 /// unknown is 0, so a style that was never set is not mistaken for a real layout.

@@ -149,6 +149,10 @@ public class cESQryFld
 		}
 	}
 	public String OpCondSpecLinkRt = "";
+	/// <summary>A picture, a signature, or a file field (its values are attachment codes).</summary>
+	public bool IsPicFld { get { return SpecialBaseType == CESEnum_SpecialBaseType.pic; } }
+	public bool IsSignFld { get { return SpecialBaseType == CESEnum_SpecialBaseType.signature; } }
+	public bool IsLinkFld { get { return SpecialBaseType == CESEnum_SpecialBaseType.file || SpecialBaseType == CESEnum_SpecialBaseType.files; } }
 	public string GetLinkRtName()
     {
         string s = "";
@@ -201,6 +205,8 @@ public class cESQrySubTab
     public int DtId;
     public int Num;
     public cESQryFlds Flds = new cESQryFlds();
+    /// <summary>The sub-table's data set (its table id, name and alias), as the query's main one is its Ds.</summary>
+    public cESQrySubTab Ds { get { return this; } }
     public bool IsDistinct;
     public string Alias = "";
   public int LabelColor=-1;

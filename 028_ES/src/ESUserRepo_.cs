@@ -1051,7 +1051,7 @@ public partial class ESUserRepo : BOSet
     #endregion
 
     #region Public--GetRecentNewCase  获取最近新增案件搜藏
-    public string GetRecentNewCase(Int32 uId, Int32 recentUseNum, bool onlyWebFillable)
+    public string GetRecentNewCase(Int32 uId, Int32 recentUseNum, bool onlyWebFillable = false)
     {
         ClearErr();
         MainTable.SetFldValue("UserId", uId, uId);
@@ -1089,6 +1089,27 @@ public partial class ESUserRepo : BOSet
         {
             ESUser u = getBoClone(i);
             users.Add(byName ? u.Name : u.Login.ToLower(), u, u.Id);
+        }
+        return users;
+    }
+
+    /// <summary>The designers (and administrators) that the user userId works with: those of the user's organisation
+    /// orgId (every one when orgId is 0), the user included; null on an error.</summary>
+    public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
+    {
+        ClearValuesAndFilter();
+        if (!GetList(true, false, "", true))
+        {
+            return null;
+        }
+        ESUsers users = new ESUsers();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            ESUser u = getBoClone(i, true);
+            if ((u.IsDesigner || u.Id == userId) && (orgId == 0 || u.OrgId == orgId))
+            {
+                users.Add(u.Login.ToLower(), u, u.Id);
+            }
         }
         return users;
     }
@@ -1138,4 +1159,6 @@ public partial class ESUserRepo : BOSet
 
         // ObmeNix's spellings: by login (0 falls back to it), by mobile phone, by the mini program's open id.
         USER_LOGIN = 0, UserLogin = 0, Mobile = mobilePhone, Cm = openId,
+        // EsWeb's LDAP import: a directory user by login.
+        eCESEnum_UserLDUser = 0,
     }

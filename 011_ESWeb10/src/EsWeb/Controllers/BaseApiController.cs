@@ -101,6 +101,19 @@ namespace EsWeb.Controllers
             return ret;
         }
 
+        /// <summary>The tables of a word template, with the user's rights on it (cESM.GetBenchTmpTable_Word).</summary>
+        protected ESRtTables GetWordTmpTables(string rtId)
+        {
+            var ret = new ESRtTables();
+            var esm = new cESM();
+            esm.Connect(st, "", st.webLocalDBKey);
+            if (!esm.GetBenchTmpTable_Word(ref ret, rtId, st.loginInfo.userId))
+            {
+                EchoError(esm);
+            }
+            return ret;
+        }
+
         protected ESRtTables GetRtTables(string rtId)
         {
             var repo = new ESRtTableRepo();
@@ -1145,6 +1158,8 @@ namespace EsWeb.Controllers
             thisConn.m_stateForEsCore3.loginInfo.isAIUser = user.IsAIUser;
 
             thisConn.m_stateForEsCore3.loginInfo.chargeDeptId = user.ChargeDeptIds;
+            thisConn.m_stateForEsCore3.loginInfo.deptName = user.DeptName;
+            thisConn.m_stateForEsCore3.loginInfo.chargeUserName = user.Name;
 
             //2.10 loginType是web逻辑控制的关键变量
             thisConn.m_stateForEsCore3.loginInfo.loginType = applyinfo.loginType;

@@ -160,7 +160,7 @@ namespace EsWeb.Controllers
 
 		public ApiResult GetDataList(string id, CESEnum_objType type, int page = 1, int size = 0)
 		{
-			if (type == CESEnum_objType.objUnknown)
+			if (type == CESEnum_objType.objRt)
 				return GetData(id, false, 0, page, size);
 			else if (type == CESEnum_objType.objQry)
 				return QryData(int.Parse(id), page, 0);
@@ -258,12 +258,12 @@ namespace EsWeb.Controllers
 							byte[] file = mss.ToArray();
 							var fileExt = ".zip";
 
-							string dit = System.IO.Path.Combine(HttpContext.Current.Server.MapPath(@"\"), "htmlExport");
+							string dit = System.IO.Path.Combine(System.Web.HttpContext.Current.Server.MapPath(@"\"), "htmlExport");
 							if (!System.IO.Directory.Exists(dit))
 								System.IO.Directory.CreateDirectory(dit);
 							string realName = "htmlExport" + fileExt;
 							ESBasic.Helpers.FileHelper.CreateFile(dit + @"\" + realName, file);
-							CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, null, realName, dit + @"\" + realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+							Util.SaveFile(Cache, null, realName, "application/zip", token, (int)CESEnum_UploadFileStatus.Success, "", "", dit + @"\" + realName);
 
 							//删除
 							if (System.IO.Directory.Exists(tmpDir))
@@ -278,12 +278,12 @@ namespace EsWeb.Controllers
 					if(exportFileType == CESEnum_ExportFileType.WordOrExcelOnly || exportFileType == CESEnum_ExportFileType.WordOrExcelOnly)
 					{
 						string realName = "temp" + (exportFileType == CESEnum_ExportFileType.WordOrExcelOnly ? ".xlsx" : ".zip");
-						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+						Util.SaveFile(Cache, ms, realName, "", token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
 					}
 					else
 					{
 						string realName = "temp.zip";
-						CESEnum_SaveFileRslt eRslt = Util.SaveFile(Cache, ms, realName, token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+						Util.SaveFile(Cache, ms, realName, "", token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
 					}
 					
 				}
@@ -322,6 +322,7 @@ namespace EsWeb.Controllers
 			{
 				try
 				{
+#if false // another version's body: its query table esqry, cDbManagerRepo, cESQryRepo and ExportAllPage stand nowhere in this version
 					string qryType = "";
 
 					using (cDbManagerRepo d = new cDbManagerRepo())
@@ -446,7 +447,7 @@ namespace EsWeb.Controllers
 								int pk = FindPk(dt.Columns);
 								for (int k = 0; k < valueTable.Rows.Count; k++)
 								{
-									var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
+									var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
 									var dic = new Dictionary<string, string>();
 									// An empty ids string is passed when dt has no rows.
 									var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
@@ -518,7 +519,7 @@ namespace EsWeb.Controllers
 									int Pk = FindPk(dt.Columns);
 									for (int k = 0; k < valueTable.Rows.Count; k++)
 									{
-										var rtType = ConvertHelper.ToInt32(valueTable.Rows[k]["FromType"]);
+										var rtType = ConvertHelper.ToInt(valueTable.Rows[k]["FromType"]);
 										var dic = new Dictionary<string, string>();
 										var ids = dt != null && dt.Rows.Count > 0 ? valueTable.Rows[k]["fids"] + "" : "";
 										if (rtType == 0)
@@ -594,6 +595,10 @@ namespace EsWeb.Controllers
 					// Status 2 marks the token's file as ready. This runs whichever branch
 					// produced ms.
 					Util.SaveFile(Cache, ms, "temp", token, 2);
+#else
+					var ms = CreateListFileForExportQry(id, isAll, withFile, Util.Md5(token), sort, order, grp, filter, kw, page, size, withSub, globalFilter);
+					Util.SaveFile(Cache, ms, withFile ? "temp.zip" : "temp.xlsx", "", token, (int)CESEnum_UploadFileStatus.Success, "", "", "");
+#endif
 				}
 				finally
 				{
@@ -708,7 +713,7 @@ namespace EsWeb.Controllers
 		{
 			// Columns whose names parse as field ids of picture-style fields. Names that are not
 			// numbers give 0 and normally match no field.
-			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.图片).Select(c => c.ColumnName);
+			var picFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)) != null && new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature }.Contains(flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)).SpecialBaseType)).Select(c => c.ColumnName);
 			List<string> picIds = new List<string>();
 			if (picFlds.Count() > 0)
 			{
@@ -725,7 +730,7 @@ namespace EsWeb.Controllers
 			}
 
 			//连接字段
-			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false) != null && ConvertHelper.ToInt32(flds.SelectOne<ESRtField>("Id", ConvertHelper.ToInt32(c.ColumnName), false).Style) == (int)CESEnum_ControlType.关联).Select(c => c.ColumnName);
+			var laFlds = dt.Columns.Cast<DataColumn>().Where(c => flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)) != null && new[] { CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files }.Contains(flds.ItemById(ConvertHelper.ToInt32(c.ColumnName)).SpecialBaseType)).Select(c => c.ColumnName);
 			List<string> laIds = new List<string>();
 			if (laFlds.Count() > 0)
 			{

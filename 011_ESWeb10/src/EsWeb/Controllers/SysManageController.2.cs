@@ -29,7 +29,7 @@ namespace EsWeb.Controllers
         public ApiResult GetDept(int global = 0, int Id = 0)
         {
             //根据部门 ID，获取部门及其属性扩展项的值
-            int id = Api.GetRequestInt("Id");
+            int id = Id;
             //前端执行GetDept()不传参数时，id传0，进入新建部门页面
             ESDept dept = new ESDept();
             if (id != 0)
@@ -54,7 +54,7 @@ namespace EsWeb.Controllers
             ESAddPropSettingRepo settingRepo = new ESAddPropSettingRepo();
             settingRepo.ConnectToAuth();
             int totalCount = 0;
-            var allLst = settingRepo.GetAll(ref totalCount);
+            var allLst = settingRepo.GetAll(ref totalCount, false);
             if (allLst == null)
             {
                 this.EchoError(settingRepo);
@@ -181,7 +181,7 @@ namespace EsWeb.Controllers
                 
 
                 //获取全域属性扩展项列表
-                lst = settingRepo.GetAll(ref totalCount);
+                lst = settingRepo.GetAll(ref totalCount, false);
 
                 //检查部门附加属性是否满足属性扩展项设置的要求
                 foreach (var k in props.Keys)
@@ -304,9 +304,9 @@ namespace EsWeb.Controllers
         /// <returns></returns>
         public ApiResult MoveDept()
         {
-            int deptId = Api.GetRequestInt("deptId");
-            int global = Api.GetRequestInt("global");
-            string moveOp=Api.GetRequest("moveOp");
+            int deptId = Request["deptId"].ToInt();
+            int global = Request["global"].ToInt();
+            string moveOp=Request["moveOp"];
             string msg = string.Empty;
             List<ESDept> depts = GetDeptList("", ref msg, global);
             if (depts == null || !string.IsNullOrWhiteSpace(msg))
@@ -480,7 +480,7 @@ namespace EsWeb.Controllers
 
 
             //获取全域属性扩展项列表
-            var settings = settingRepo.GetAll(ref totalCount);
+            var settings = settingRepo.GetAll(ref totalCount, false);
             if (settings == null)
             {
                 this.EchoError(settingRepo);
@@ -548,8 +548,8 @@ namespace EsWeb.Controllers
         /// <returns></returns>
         public ApiResult ImportAppDepts()
         {
-            bool importCoverOriginalDept = Api.GetRequestBool("importCoverOriginalDept");
-            List<EsWeb.Models.ImportDept> serverDepts = Api.jss.Deserialize<List<EsWeb.Models.ImportDept>>(Request["postJson"]);
+            bool importCoverOriginalDept = Request["importCoverOriginalDept"].ToBoolean();
+            List<EsWeb.Models.ImportDept> serverDepts = Newtonsoft.Json.JsonConvert.DeserializeObject<List<EsWeb.Models.ImportDept>>(Request["postJson"]);
             //extractZipPath传递是要读取的文件
             string extractZipPath = Request["extractZipPath"];
 
@@ -561,7 +561,7 @@ namespace EsWeb.Controllers
 
 
             //获取全域属性扩展项列表
-            var settings = settingRepo.GetAll(ref totalCount);
+            var settings = settingRepo.GetAll(ref totalCount, false);
             if (settings == null)
             {
                 this.EchoError(settingRepo);

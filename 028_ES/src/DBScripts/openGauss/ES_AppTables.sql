@@ -627,21 +627,6 @@ create table if not exists ES_DelStep (
     primary key (TaskId, StepNo)
 )
 ;
-create table if not exists ES_Dept (
-    DeptNo varchar,
-    DeptName varchar(50),
-    FullName varchar,
-    DeptId int,
-    DispName varchar,
-    Path varchar,
-    SuperId int,
-    IsOrg int,
-    IsOuter int,
-    OrdNum int,
-    LinkId int,
-    primary key (DeptId)
-)
-;
 create table if not exists ES_DeptAddPropSetting (
     FldId int,
     DefaultVal varchar(200),
@@ -1543,6 +1528,15 @@ create table if not exists ES_RepairDataStep (
     RtId varchar(20),
     Op int,
     primary key (TaskId, StepNo)
+)
+;
+-- A case's prints, each at a workflow step (cRepCaseRepo.setPrintTime), which its template's PrintTimes limits.
+create table if not exists ES_PrintLog (
+    PrtId serial,
+    RcId varchar(20),
+    TId int,
+    WiId varchar(20),
+    PrnTime timestamp
 )
 ;
 create table if not exists ES_RepCase (
@@ -3803,7 +3797,7 @@ select a.*
 from ES_WfSelfAcl a
 ;
 create or replace view ES_v_WxWfTask as
-select a.*
+select a.*, case when exists (select 1 from ES_MbScenarioLink s where s.TId = a.tId) then 1 else 0 end as IsDefSen
 from ES_WfTask a
 ;
 create or replace view ES_v_WftRules as
@@ -4056,16 +4050,6 @@ from ES_Rtfs a
 join ES_Rtfs b on b.fldid = a.fldid and b.rtid <> a.rtid
 left join ES_Tmp t on t.rtid = b.rtid
 left join ES_DataField f on f.fldid = a.fldid
-;
--- ESUserRepo.Save puts a new user under the department numbered _root (_out for outer staff); department ids
--- continue from 2 (ES_SysId 2, SysIdDeptId).
-insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 1, '_root', '_root', '_root', '1.', 0, 0, 1
-where not exists (select 1 from ES_Dept where DeptNo = '_root')
-;
-insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 2, '_out', '_out', '_out', '2.', 0, 1, 2
-where not exists (select 1 from ES_Dept where DeptNo = '_out')
-;
-insert into ES_SysId (idName, maxId) select 2, 2 where not exists (select 1 from ES_SysId where idName = 2)
 ;
 alter table ES_WorkFlow add column if not exists ShowAll int
 ;

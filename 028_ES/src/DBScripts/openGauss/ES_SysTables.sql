@@ -33,6 +33,8 @@ create table if not exists ES_Application (
     multiPwd int,
     maxUn int,
     Icon bytea,
+    IsPhone int,
+    NotAllowDel int,
     primary key (AppId)
 )
 ;
@@ -45,6 +47,13 @@ create table if not exists ES_BKPlan (
     BkNFSFile int,
     FilePath varchar(500),
     primary key (TaskId)
+)
+;
+-- The global departments given to each application (SysManage's applications page).
+create table if not exists ES_DeptApp (
+    DeptId int,
+    AppId int,
+    primary key (DeptId, AppId)
 )
 ;
 create table if not exists ES_DingApp (

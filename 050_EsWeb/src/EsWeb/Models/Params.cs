@@ -16,7 +16,7 @@ namespace EsWeb.Models
         public string Badge;
         public int ClassId;
         public int InsIdx;
-        public List<MenuItem> Children;
+        public List<MenuItem> Children = new List<MenuItem>();
     }
 
     /// <summary>A right granted to a role (AuthBy 0) or a user (AuthBy 1).</summary>
@@ -50,7 +50,7 @@ namespace EsWeb.Models
     {
         public string Name { get; set; }
         public string Ip { get; set; }
-        public int Port { get; set; }
+        public string Port { get; set; }
         public string WinUser { get; set; }
         public string Pwd { get; set; }
         public string Path { get; set; }
@@ -215,7 +215,7 @@ namespace EsWeb.Models
         public LoginSetting Login { get; set; } = new LoginSetting();
         public HomeLayout Home { get; set; } = new HomeLayout();
         public WebSettingLayout Layout { get; set; } = new WebSettingLayout();
-        public string Ads { get; set; }
+        public List<Ad> Ads { get; set; }
     }
 
     public class WebSettingLayout

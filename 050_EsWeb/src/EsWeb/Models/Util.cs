@@ -368,6 +368,12 @@ namespace EsWeb.Models
             return string.IsNullOrEmpty(json) ? null : JToken.Parse(json);
         }
 
+        /// <summary>An object (a schedule …) as JSON.</summary>
+        public static object ToJsonObj(object obj)
+        {
+            return obj == null ? null : JToken.FromObject(obj);
+        }
+
         /// <summary>json with the named sections (dotted paths) taken from other.</summary>
         public static string MergeJson(string json, string other, params string[] sections)
         {
@@ -394,6 +400,7 @@ namespace EsWeb.Models
             var p = obj?.GetType().GetProperty(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
             if (p != null) return p.GetValue(obj);
             var f = obj?.GetType().GetField(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+            if (f == null && obj is ImportDept d && d.Props.TryGetValue(name, out var t)) return t.ToString();
             return f?.GetValue(obj);
         }
 
@@ -595,8 +602,229 @@ namespace EsWeb.Models
             return dt;
         }
 
+        /// <summary>The rows of a cross table's statistics as a DataTable, each field's column captioned with its alias or name.</summary>
+        public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
+        {
+            var dt = rs.ToDataTable(GetLinkFldNames(tab.Fields));
+            foreach (DataColumn col in dt.Columns)
+            {
+                var f = FieldOfColumn(tab, col.ColumnName);
+                if (f != null) col.Caption = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
+            }
+            return dt;
+        }
+
+        /// <summary>The values of the table's fields shown in each field's data format (as a word form shows them, XmlWord.SetText).</summary>
+        public static DataTable AppendFmt(this DataTable dt, ESRtTable tab, CESTypeConnState st)
+        {
+            foreach (DataColumn col in dt.Columns)
+            {
+                var f = FieldOfColumn(tab, col.ColumnName);
+                if (f == null || (string.IsNullOrEmpty(f.DataFormat) && f.BaseType != CESEnum_BaseType.esBaseTypeDate)) continue;
+                foreach (DataRow row in dt.Rows)
+                {
+                    if (row[col] != DBNull.Value)
+                        row[col] = XmlWord.SetText(new WordData(f.BaseType, f.TimeFmt, row[col]) { DataFormat = f.DataFormat });
+                }
+            }
+            return dt;
+        }
+
+        /// <summary>
+        /// The table's picture and signature fields (when getPic or getOri) and file fields with a column "&lt;column&gt;_link"
+        /// beside each: the site path of the picture, written to the session's folder, or the names of the files.
+        /// </summary>
+        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, ESRtTable tab, bool getPic, bool getOri)
+        {
+            var picTypes = new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature };
+            var linkTypes = new[] { CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files };
+            var cols = dt.Columns.Cast<DataColumn>().Select(c => new { c.ColumnName, f = FieldOfColumn(tab, c.ColumnName) }).Where(c => c.f != null).ToList();
+            return AppendLinks(dt, st, (getPic || getOri) ? cols.Where(c => picTypes.Contains(c.f.SpecialBaseType)).Select(c => c.ColumnName).ToList() : new List<string>(),
+                cols.Where(c => linkTypes.Contains(c.f.SpecialBaseType)).Select(c => c.ColumnName).ToList());
+        }
+
+        /// <summary>A query's picture, signature and file fields with their "&lt;column&gt;_link" column (see the table's AppendLinks).</summary>
+        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, IEnumerable<cESQryFld> flds)
+        {
+            Func<cESQryFld, string> col = f => string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias;
+            return AppendLinks(dt, st, flds.Where(f => f.IsPicFld || f.IsSignFld).Select(col).Where(dt.Columns.Contains).ToList(),
+                flds.Where(f => f.IsLinkFld).Select(col).Where(dt.Columns.Contains).ToList());
+        }
+
+        static DataTable AppendLinks(DataTable dt, CESTypeConnState st, List<string> picCols, List<string> linkCols)
+        {
+            Func<List<string>, List<string>> nos = cs => dt.Rows.Cast<DataRow>().SelectMany(r => cs.SelectMany(c => Convert.ToString(r[c]).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))).Distinct().ToList();
+            var picNos = nos(picCols);
+            var linkNos = nos(linkCols);
+            if (picNos.Count == 0 && linkNos.Count == 0) return dt;
+            var casePic = new ESCasePic();
+            casePic.Connect(st);
+            var pics = picNos.Count == 0 ? new Dictionary<string, string>() : casePic.GetPicsToLocal(string.Join(",", picNos), st.SesWorkDir());
+            var links = linkNos.Count == 0 ? new Dictionary<string, string>() : casePic.GetPicLinkFileName(CESEnum_PicOrLink.eLink, string.Join(",", linkNos));
+            foreach (var c in picCols.Concat(linkCols))
+            {
+                var found = picCols.Contains(c) ? pics.ToDictionary(p => p.Key, p => p.Value.MakeRelative()) : links;
+                var link = dt.Columns.Contains(c + "_link") ? dt.Columns[c + "_link"] : dt.Columns.Add(c + "_link", typeof(string));
+                foreach (DataRow row in dt.Rows)
+                    row[link] = string.Join(",", Convert.ToString(row[c]).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Where(found.ContainsKey).Select(n => found[n]));
+            }
+            return dt;
+        }
+
+        /// <summary>The field of the table whose values a data column holds (named F&lt;id&gt;, &lt;id&gt; or the field's name).</summary>
+        static ESRtField FieldOfColumn(ESRtTable tab, string col)
+        {
+            return tab.Fields.FirstOrDefault(f => col == f.LocalName || col == f.Id.ToString() || string.Equals(col, f.Name, StringComparison.OrdinalIgnoreCase));
+        }
+
+        /// <summary>
+        /// As ToDataTable; with treeFlds (the group columns in their order, "F1,F2") the rows become the tree of their
+        /// distinct values (k the path of values joined by "/", v the value, fk the parent's k).
+        /// </summary>
+        public static DataTable ToDataTable(this IESRecordset rs, IEnumerable<string> linkFlds, string treeFlds)
+        {
+            var dt = rs.ToDataTable(linkFlds);
+            if (string.IsNullOrEmpty(treeFlds)) return dt;
+            var cols = treeFlds.Split(',').Where(c => dt.Columns.Contains(c)).ToList();
+            var tree = new DataTable();
+            tree.Columns.Add("k");
+            tree.Columns.Add("v");
+            tree.Columns.Add("fk");
+            var seen = new HashSet<string>();
+            foreach (DataRow r in dt.Rows)
+            {
+                string parent = "";
+                foreach (var c in cols)
+                {
+                    string v = Convert.ToString(r[c]);
+                    string k = parent == "" ? v : parent + "/" + v;
+                    if (seen.Add(k)) tree.Rows.Add(k, v, parent);
+                    parent = k;
+                }
+            }
+            return tree;
+        }
+
+        /// <summary>As AppendLinks of a form's table, for the list fields fldIds of a standard list (columns "F12", or by the field's name).</summary>
+        public static DataTable AppendLinks(DataTable dt, CESTypeConnState st, ListFlds flds, List<int> fldIds, bool thumbShowInGrid, bool mouseEnterShowPic)
+        {
+            var pics = new List<string>();
+            var links = new List<string>();
+            foreach (var f in flds.Where(x => fldIds.Contains(x.FldId)))
+            {
+                var col = new[] { "F" + f.FldId, f.DispName, f.FldName }.FirstOrDefault(n => !string.IsNullOrEmpty(n) && dt.Columns.Contains(n));
+                if (col == null) continue;
+                if (f.BaseType == (int)CESEnum_BaseType.esBaseTypePic) pics.Add(col);
+                else links.Add(col);
+            }
+            return AppendLinks(dt, st, pics, links);
+        }
+
+        /// <summary>As AppendLinks of a form's table, for the picture columns named in picFlds (comma list).</summary>
+        public static DataTable AppendLinks(DataTable dt, CESTypeConnState st, string picFlds)
+        {
+            return AppendLinks(dt, st, picFlds.Split(',').Where(dt.Columns.Contains).ToList(), new List<string>());
+        }
+
+        /// <summary>The standard list's date fields (base type 3) as dates, without a time of day when they hold none.</summary>
+        public static void AppendFmt(DataTable dt, CESTypeConnState st, ESStdList std)
+        {
+            foreach (var f in std.GetStdFlds().Where(x => x.BaseType == (int)CESEnum_BaseType.esBaseTypeDate))
+            {
+                var col = new[] { "F" + f.FldId, f.DispName, f.FldName }.FirstOrDefault(n => !string.IsNullOrEmpty(n) && dt.Columns.Contains(n));
+                if (col == null) continue;
+                foreach (DataRow r in dt.Rows)
+                {
+                    if (r[col] is DateTime d) r[col] = d.ToString(d.TimeOfDay == TimeSpan.Zero ? "yyyy-MM-dd" : "yyyy-MM-dd HH:mm:ss");
+                }
+            }
+        }
+
+        /// <summary>The group (tree path) and the filters (JSON list of MbListFilter) of a standard list as its conditions.</summary>
+        public static CESType_DataFilterCond ToGrpCond(string grp, ESStdList std)
+        {
+            return EsFuncBook.ToGrpCond(grp, std);
+        }
+
+        public static CESType_DataFilterCond ToFilterCond(string filter, ESStdList std)
+        {
+            return EsFuncBook.ToFilterCond(string.IsNullOrEmpty(filter) ? null : JsonConvert.DeserializeObject<List<MbListFilter>>(filter), std);
+        }
+
+        /// <summary>
+        /// The cells of a book with the client's changes joined in (data: a JSON list of { t sheet, r row, c column,
+        /// v value, txt shown text, src source, s state }, URL-encoded when paramsIsEncoded); getTxt formats a
+        /// changed value that comes without its text.
+        /// </summary>
+        public static List<List<List<cell>>> JoinClnArrvToSession(string data, EsWeb.Utility.ESWebCore.WebBookRepo book, bool paramsIsEncoded, bool getTxt)
+        {
+            var cells = book.m_oXlBookData.cells;
+            if (string.IsNullOrEmpty(data)) return cells;
+            if (paramsIsEncoded) data = HttpUtility.UrlDecode(data);
+            foreach (JObject ht in JArray.Parse(data))
+            {
+                var cs = cells[(int)ht["t"]][(int)ht["r"]][(int)ht["c"]];
+                cs.v = (string)ht["v"];
+                if (ht["txt"] != null) cs.txt = (string)ht["txt"];
+                else if (getTxt)
+                {
+                    string v = cs.v, txt = "", style = "";
+                    book.moFormat.getValByStyle(cs.fid ?? "", ref v, ref txt, ref style);
+                    cs.txt = txt;
+                }
+                if (!string.IsNullOrEmpty(cs.v) && !string.IsNullOrEmpty((string)ht["src"])) cs.src = (string)ht["src"];
+                int s, sOld;
+                if (ht["s"] != null && int.TryParse((string)ht["s"], out s) && (!int.TryParse(cs.s, out sOld) || s < sOld)) cs.s = s.ToString();
+            }
+            return cells;
+        }
+
+        /// <summary>Sets the thread's number format (the invariant one, as the database writes numbers, when fmt is null) and returns the one it replaces.</summary>
+        public static NumberFormatInfo ChgDftNumberFormats(NumberFormatInfo fmt)
+        {
+            var culture = (CultureInfo)System.Threading.Thread.CurrentThread.CurrentCulture.Clone();
+            var old = culture.NumberFormat;
+            culture.NumberFormat = fmt ?? CultureInfo.InvariantCulture.NumberFormat;
+            System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+            return old;
+        }
+
+        /// <summary>
+        /// A query's data filter (as cESQry._DataFilterStr2Object reads it) that the fields flds equal the values cond
+        /// holds under their alias or name ("|*1+|-0|" between several values); a field that cond does not name is left out.
+        /// </summary>
+        public static string ToQryCond(this Dictionary<string, string> cond, List<cESQryFld> flds)
+        {
+            if (cond == null || flds == null) return "";
+            var doc = new XmlDocument();
+            var root = doc.AppendChild(doc.CreateElement("c"));
+            foreach (var f in flds)
+            {
+                string v;
+                if (!cond.TryGetValue(string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias, out v) && !cond.TryGetValue(f.FldName, out v)) continue;
+                var item = (XmlElement)root.AppendChild(doc.CreateElement("i"));
+                item.SetAttribute("rtfId", f.FldId.ToString());
+                item.SetAttribute("op1", "=");
+                item.SetAttribute("v1", v);
+            }
+            return root.HasChildNodes ? doc.OuterXml : "";
+        }
+
+        /// <summary>The names of the picture, signature and file fields of a query, whose values are attachment codes.</summary>
+        public static List<string> GetLinkFldNames(IEnumerable<cESQryFld> flds)
+        {
+            return flds.Where(f => f.IsPicFld || f.IsSignFld || f.IsLinkFld).Select(f => string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias).ToList();
+        }
+
+        /// <summary>The names of the picture, signature and file fields of a table, whose values are attachment codes.</summary>
+        public static List<string> GetLinkFldNames(IEnumerable<ESRtField> flds)
+        {
+            var types = new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature, CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files };
+            return flds.Where(f => types.Contains(f.SpecialBaseType)).Select(f => f.Name).ToList();
+        }
+
         /// <summary>One page of a table with its total, as the lists of the client read it.</summary>
-        public static object MakeDataPage(DataTable dt, int page, int size, int total, object extra = null)
+        public static object MakeDataPage(this DataTable dt, int page, int size, int total, object extra = null)
         {
             var result = new Dictionary<string, object>
             {
@@ -608,24 +836,66 @@ namespace EsWeb.Models
             return extra == null ? result : Mixin(result, extra);
         }
 
-        /// <summary>The rows of table (k, v, fk) as a tree: each node { id, text, children }.</summary>
-        public static List<object> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
+        /// <summary>
+        /// The rows of a group table (a column per group field, as a form's or list's group tree reads them) as a tree by
+        /// its columns: the distinct values of the first column, under each the distinct values of the next in its rows,
+        /// and so on; each node { id: the values from the root joined by tabs, text: its value, fld: its column, children }.
+        /// </summary>
+        public static List<object> MakeTree(this DataTable dt)
         {
-            var nodes = dt.Rows.Cast<DataRow>().Select(r => new
+            return GroupNodes(dt.Rows.Cast<DataRow>(), dt.Columns.Cast<DataColumn>().ToList(), 0, "");
+        }
+
+        static List<object> GroupNodes(IEnumerable<DataRow> rows, List<DataColumn> cols, int level, string path)
+        {
+            if (level >= cols.Count) return new List<object>();
+            return rows.GroupBy(r => Convert.ToString(r[cols[level]])).Select(g => (object)new
             {
-                id = Convert.ToString(r[key]),
-                text = Convert.ToString(r[text]),
-                pid = dt.Columns.Contains(parent) ? Convert.ToString(r[parent]) : "",
-                children = new List<object>()
+                id = path + g.Key,
+                text = g.Key,
+                fld = cols[level].ColumnName,
+                children = GroupNodes(g, cols, level + 1, path + g.Key + "\t")
             }).ToList();
-            var byId = nodes.GroupBy(x => x.id).ToDictionary(g => g.Key, g => g.First());
-            var roots = new List<object>();
+        }
+
+        /// <summary>The rows of table (k, v, fk) as a tree of StdTreeItemParam (Id, Name, Parent, Children).</summary>
+        public static List<StdTreeItemParam> MakeTree(this DataTable dt, string key = "k", string text = "v", string parent = "fk")
+        {
+            var nodes = dt.Rows.Cast<DataRow>().Select(r => new StdTreeItemParam
+            {
+                Id = Convert.ToString(r[key]),
+                Name = Convert.ToString(r[text]),
+                Parent = dt.Columns.Contains(parent) ? Convert.ToString(r[parent]) : "",
+                Children = new List<StdTreeItemParam>()
+            }).ToList();
+            var byId = nodes.GroupBy(x => x.Id).ToDictionary(g => g.Key, g => g.First());
+            var roots = new List<StdTreeItemParam>();
             foreach (var n in nodes)
             {
-                if (!string.IsNullOrEmpty(n.pid) && n.pid != n.id && byId.TryGetValue(n.pid, out var p)) p.children.Add(n);
+                if (!string.IsNullOrEmpty(n.Parent) && n.Parent != n.Id && byId.TryGetValue(n.Parent, out var p)) p.Children.Add(n);
                 else roots.Add(n);
             }
             return roots;
+        }
+
+        /// <summary>A tree standard's value set as its tree of items (Id = Key, Name = Val, Parent = Fkey).</summary>
+        public static List<StdTreeItemParam> MakeTree(ES.ESStdValSet valSet)
+        {
+            var nodes = valSet.Select(v => new StdTreeItemParam { Id = v.Key, Name = v.Val, Parent = v.Fkey, Children = new List<StdTreeItemParam>() }).ToList();
+            var byId = nodes.GroupBy(x => x.Id).ToDictionary(g => g.Key, g => g.First());
+            var roots = new List<StdTreeItemParam>();
+            foreach (var n in nodes)
+            {
+                if (!string.IsNullOrEmpty(n.Parent) && n.Parent != n.Id && byId.TryGetValue(n.Parent, out var p)) p.Children.Add(n);
+                else roots.Add(n);
+            }
+            return roots;
+        }
+
+        /// <summary>The tree standard treeId as CreateLocalData wrote it to the local table Tree_&lt;id&gt; (k, v, fk), as a tree.</summary>
+        public static List<object> CreateTreeFromLocal(IDBAccessor localDba, int treeId)
+        {
+            return localDba.SelectTable("Tree_" + treeId, "k,v,fk").ToDataTable().MakeTree("k", "v", "fk");
         }
 
         /// <summary>The first sheet (or the named one) of a workbook as a table; the first row names the columns when header.</summary>
