@@ -117,7 +117,7 @@ Public Class LoginTests
     End Sub
 End Class
 
-''' <summary>The pages a browser opens before a login: the application's notices and the request for an account.</summary>
+''' <summary>The pages a browser opens before a login: notices, the verification code, the error window, another program's link, the request for an account.</summary>
 <Collection("site")>
 Public Class PagesBeforeLoginTests
     Private ReadOnly m_site As AppSite
