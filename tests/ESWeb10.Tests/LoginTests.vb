@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net.Http
-Imports System.Text.RegularExpressions
 Imports CLDBCommon
 Imports ES_Pub_Functions
 Imports Lorsario.Zenvaro.Core
@@ -32,6 +31,34 @@ Public Class AppSite
     Public Sub AppSql(sql As String)
         Exec(Dba(m_sys, AppDb), sql)
     End Sub
+
+    ''' <summary>Runs SQL in ESSystem.</summary>
+    Public Sub SysSql(sql As String)
+        Exec(Dba(m_sys, "ESSystem"), sql)
+    End Sub
+
+    ''' <summary>The number of rows a query of the application database gives.</summary>
+    Public Function AppRows(sql As String) As Integer
+        Return Dba(m_sys, AppDb).ExecQuery(sql).rowCount
+    End Function
+
+    ''' <summary>A template with one created data table of one text field Item, as the designer makes them.</summary>
+    Public Function NewTemplate(name As String, ByRef table As ESRtTable) As cTmp
+        Dim st As CESTypeConnState = m_sys
+        st.db = AppDb
+        st.loginInfo.userId = 1
+        st.loginInfo.userName = "Admin"
+        Dim tr As New cTmpRepo()
+        tr.Connect(st, "", "")
+        Dim t As New cTmp With {.Name = name, .No = name}
+        Assert.True(tr.Add(t, ""), tr.ErrDescription)
+        Dim rr As New ESRtTableRepo()
+        rr.Connect(st, "", "")
+        table = New ESRtTable With {.Name = "esweb10_" & name.ToLower(), .RtId = t.RtId}
+        table.Fields.Add(New ESRtField With {.Name = "Item", .BaseType = CESEnum_BaseType.esBaseTypeString, .L = 50, .RtId = t.RtId})
+        Assert.True(rr.Add(table, True), rr.ErrDescription)
+        Return t
+    End Function
 
     Private Shared Sub Create(idbm As IDBM20, sys As CESTypeConnState, db As String, iniFile As String)
         Exec(Dba(sys, "ESMasterDB"), "drop schema if exists " & db & " cascade")
@@ -67,10 +94,7 @@ Public Class LoginTests
     Public Sub TheLoginIsRefusedByTheLicenceCheck()
         Using c = m_site.Client()
             Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/ESWebIndex.aspx").Result
-            Dim form As New Dictionary(Of String, String)
-            For Each m As Match In Regex.Matches(page, "<input[^>]*name=""(__\w+)""[^>]*value=""([^""]*)""")
-                form(m.Groups(1).Value) = Net.WebUtility.HtmlDecode(m.Groups(2).Value)
-            Next
+            Dim form As Dictionary(Of String, String) = Site.FormFields(page)
             form("txtServerName") = "127.0.0.1"
             form("txtDB") = AppSite.AppDb
             form("txtUid") = "admin"
@@ -79,5 +103,111 @@ Public Class LoginTests
             Dim answer As String = c.PostAsync("ESWeb10/ESWeb10/ESWebIndex.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
             Assert.Matches("id=""lblStatus""[^>]*>[^<]*no licence is registered", answer)
         End Using
+    End Sub
+
+    ''' <summary>The login that other pages post to RequestUrl_customLogin.aspx (as their XHR does, with an xh-id header) reaches the same licence check and answers its refusal as JSON.</summary>
+    <Fact>
+    Public Sub ThePostedLoginIsRefusedByTheLicenceCheck()
+        Using c = m_site.Client()
+            Dim form As New Dictionary(Of String, String) From {{"uLogin", "admin"}, {"uPwd", "x"}, {"uDB", AppSite.AppDb}, {"uOp", "login"}}
+            c.DefaultRequestHeaders.Add("xh-id", "7")
+            Dim answer As String = c.PostAsync("ESWeb10/ESWeb10/RequestUrl_customLogin.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
+            Assert.Matches("""isOk"":false.*no licence is registered", answer)
+        End Using
+    End Sub
+End Class
+
+''' <summary>The pages a browser opens before a login: notices, the verification code, the error window, another program's link, the request for an account.</summary>
+<Collection("site")>
+Public Class PagesBeforeLoginTests
+    Private ReadOnly m_site As AppSite
+
+    Public Sub New(site As AppSite)
+        m_site = site
+    End Sub
+
+    ''' <summary>noticeList.aspx lists the application's notices that are still valid (ESSystem's ES_Notice, by the application's database).</summary>
+    <Fact>
+    Public Sub TheApplicationsValidNoticesAreListed()
+        m_site.SysSql("delete from ES_Notice where AppId = " & AppSite.AppId)
+        m_site.SysSql(String.Format("insert into ES_Notice (Id, AppId, Title, NoticeType, ValidDays, CreTime) values ('N1', {0}, 'Office closed on Friday', 0, 10, localtimestamp), ('N2', {0}, 'Last year''s outage', 0, -1, localtimestamp)", AppSite.AppId))
+        Using c = m_site.Client()
+            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/noticeList.aspx?svr=127.0.0.1&app=" & AppSite.AppDb).Result
+            Assert.True(page.Contains("Office closed on Friday") AndAlso Not page.Contains("outage"), page)
+        End Using
+    End Sub
+
+    ''' <summary>notice1.aspx, where the list links to, shows a valid notice's title and text, and nothing of an expired one.</summary>
+    <Fact>
+    Public Sub ANoticeIsShownUnlessExpired()
+        m_site.SysSql("delete from ES_Notice where Id in ('N3', 'N4')")
+        m_site.SysSql(String.Format("insert into ES_Notice (Id, AppId, Title, Content, NoticeType, ValidDays, CreTime) values ('N3', {0}, 'Stocktaking', 'The store counts on Monday', 0, 10, localtimestamp), ('N4', {0}, 'Old stocktaking', 'Counted last year', 0, -1, localtimestamp)", AppSite.AppId))
+        Using c = m_site.Client()
+            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/notice1.aspx?id=N3&DB=" & AppSite.AppDb).Result
+            Assert.True(page.Contains("Stocktaking") AndAlso page.Contains("The&nbspstore&nbspcounts&nbspon&nbspMonday"), page)
+            Assert.DoesNotContain("Counted", c.GetStringAsync("ESWeb10/ESWeb10/notice1.aspx?id=N4&DB=" & AppSite.AppDb).Result)
+        End Using
+    End Sub
+
+    ''' <summary>getImgCode.aspx draws the login's verification code as a picture that the browser then loads.</summary>
+    <Fact>
+    Public Sub TheVerificationCodeIsDrawnAsAPicture()
+        Using c = m_site.Client()
+            Dim answer As String = c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=0").Result
+            Dim img = Text.RegularExpressions.Regex.Match(answer, """isOk"":true,""oImg"":""([^""]+)""")
+            Assert.True(img.Success, answer)
+            Dim picture As Byte() = c.GetByteArrayAsync("ESWeb10/" & img.Groups(1).Value).Result
+            Assert.Equal("GIF", Text.Encoding.ASCII.GetString(picture, 0, 3))
+        End Using
+    End Sub
+
+    ''' <summary>The error window that a page's errWindow.errDebug opens shows the error's number and message, the message as text.</summary>
+    <Fact>
+    Public Sub TheErrorWindowShowsTheErrorAsText()
+        Using c = m_site.Client()
+            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/Main/showError.aspx?errNumber=3859&errMessage=" & Uri.EscapeDataString("Disk ""D"" & tape full")).Result
+            Assert.Contains(">3859<", page)
+            Assert.Contains("Disk &quot;D&quot; &amp; tape full", page)
+        End Using
+    End Sub
+
+    ''' <summary>Another program's link for a new case of a template named in it (externalLink_preMain.aspx) finds the template
+    ''' and hands its id and the login on to the page's login; a link from a page that RequestMainURL doesn't list is refused.</summary>
+    <Fact>
+    Public Sub ALinkForANewCaseFindsItsTemplate()
+        Dim table As ESRtTable = Nothing
+        Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Complaints", table)
+        Dim link As String = "ESWeb10/ESWeb10/externalLink_preMain.aspx?login=admin&pwd=x&op=newcase&RepName=Complaints&DB=" & AppSite.AppDb
+        Using c = m_site.Client()
+            c.DefaultRequestHeaders.Referrer = New Uri(Site.Referrer)
+            Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync(link).Result)
+            Assert.Equal(t.RtId, form("hidrtid"))
+            Assert.Equal("admin", form("hidUserLogin"))
+        End Using
+        Using c = m_site.Client()
+            c.DefaultRequestHeaders.Referrer = New Uri("http://elsewhere.test/")
+            Assert.Equal("", Site.FormFields(c.GetStringAsync(link).Result)("hidrtid"))
+        End Using
+    End Sub
+
+    ''' <summary>main_userreqN.aspx registers the account that a visitor asks for, waiting for an administrator's audit; a login that is taken is refused.</summary>
+    <Fact>
+    Public Sub AnAccountRequestWaitsForAuditAndATakenLoginIsRefused()
+        Dim login As String = "jroe" & DateTime.Now.ToString("HHmmss")
+        For i As Integer = 1 To 2
+            Using c = m_site.Client()
+                Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb).Result)
+                form("txtName") = "Jane Roe"
+                form("txtLogin") = login
+                form("txtPwd") = "s3cret"
+                form("btnSubmit") = "OK"
+                form.Remove("btnReset")
+                form.Remove("btnBack")
+                Dim resp = c.PostAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb, New FormUrlEncodedContent(form)).Result
+                Dim body As String = resp.Content.ReadAsStringAsync().Result
+                Assert.True(resp.IsSuccessStatusCode, body)
+                Assert.True(m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "' and AccState = " & CInt(CESEnum_AccState.waitAudit)) = 1, body)
+            End Using
+        Next
     End Sub
 End Class
