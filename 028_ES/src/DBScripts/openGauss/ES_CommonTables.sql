@@ -297,11 +297,11 @@ create table if not exists ES_Dept (
 )
 ;
 -- ESUserRepo.Save puts a new user under the department numbered _root (_out for outer staff); department ids
--- continue from 2 (ES_SysId 2, SysIdDeptId).
-insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 1, '_root', '_root', '_root', '1.', 0, 0, 1
+-- continue from 2 (ES_SysId 2, SysIdDeptId); paths as ESDeptRepo.Save writes them (".1.", ".1.5.").
+insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 1, '_root', '_root', '_root', '.1.', 0, 0, 1
 where not exists (select 1 from ES_Dept where DeptNo = '_root')
 ;
-insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 2, '_out', '_out', '_out', '2.', 0, 1, 2
+insert into ES_Dept (DeptId, DeptNo, DeptName, FullName, Path, SuperId, IsOuter, OrdNum) select 2, '_out', '_out', '_out', '.2.', 0, 1, 2
 where not exists (select 1 from ES_Dept where DeptNo = '_out')
 ;
 insert into ES_SysId (idName, maxId) select 2, 2 where not exists (select 1 from ES_SysId where idName = 2)
