@@ -872,7 +872,7 @@ namespace EsWeb.Models
         }
 
         /// <summary>The tree standard treeId as CreateLocalData wrote it to the local table Tree_&lt;id&gt; (k, v, fk), as a tree.</summary>
-        public static List<object> CreateTreeFromLocal(IDBAccessor localDba, int treeId)
+        public static List<StdTreeItemParam> CreateTreeFromLocal(IDBAccessor localDba, int treeId)
         {
             return localDba.SelectTable("Tree_" + treeId, "k,v,fk").ToDataTable().MakeTree("k", "v", "fk");
         }
