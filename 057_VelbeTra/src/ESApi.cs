@@ -390,7 +390,7 @@ public class ESHome : BOItem
         try
         {
             conn.Connect(LDHost, LDPort == 0 ? 389 : LDPort);
-            conn.Bind(Novell.Directory.Ldap.LdapConnection.Ldap_V3, anonymous ? null : LDBindDN, anonymous ? null : LDPasswd);
+            conn.Bind(Novell.Directory.Ldap.LdapConnection.Ldap_V3, anonymous ? "" : LDBindDN, anonymous ? "" : LDPasswd);
             if (string.IsNullOrEmpty(filter)) filter = string.IsNullOrEmpty(LDFilter) ? "(objectClass=person)" : LDFilter;
             Novell.Directory.Ldap.LdapSearchResults results = conn.Search(LDBaseDN, Novell.Directory.Ldap.LdapConnection.SCOPE_SUB, filter, null, false);
             System.Xml.XmlDocument xd = new System.Xml.XmlDocument();

@@ -1,0 +1,126 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net.Sockets;
+using System.Threading;
+using Novell.Directory.Ldap;
+using Xunit;
+
+namespace ES_Tests
+{
+    /// <summary>
+    /// The directory (LDAP) users that the user manager searches (ESHome.GetUsersFromLDSNew) and the LDAP sync task
+    /// imports (ESSyncLdapRepo.LdapTimingSync), against an OpenLDAP server (Debian's slapd) started for the test.
+    /// </summary>
+    [Collection("ES database")]
+    public class LdapSyncTests
+    {
+        private const string Base = "dc=es,dc=test", Admin = "cn=admin,dc=es,dc=test", AdminPwd = "secret";
+        private readonly EsDatabase db;
+
+        public LdapSyncTests(EsDatabase db)
+        {
+            this.db = db;
+        }
+
+        [Fact]
+        public void DirectoryUsersAreFoundByTheHomesSettingsAndImportedAsLdapUsers()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), db.Unique("slapd"));
+            TcpListener free = new TcpListener(System.Net.IPAddress.Loopback, 0);
+            free.Start();
+            int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
+            free.Stop();
+            Process slapd = StartSlapd(dir, port);
+            try
+            {
+                string zhang = db.Unique("zhang"), li = db.Unique("li");
+                LdapConnection conn = new LdapConnection();
+                conn.Connect("127.0.0.1", port);
+                conn.Bind(LdapConnection.Ldap_V3, Admin, AdminPwd);
+                conn.Add(Entry(Base, "dcObject,organization", "dc=es", "o=es"));
+                conn.Add(Entry("uid=" + zhang + "," + Base, "inetOrgPerson", "uid=" + zhang, "cn=Zhang " + zhang, "sn=Zhang", "mail=" + zhang + "@es.test"));
+                conn.Add(Entry("uid=" + li + "," + Base, "inetOrgPerson", "uid=" + li, "cn=Li " + li, "sn=Li"));
+                conn.Disconnect();
+
+                EsDatabase.Exec(db.Dba(), string.Format("update ES_HomeInfo set LdEnable = 1, LdHost = '127.0.0.1', LdPort = {0}, LdBaseDn = '{1}', "
+                    + "LdBindDn = '{2}', LdPasswd = '{3}', LDUidFirst = 1, LDFilter = null", port, Base, Admin, AdminPwd));
+                ESHomeRepo homes = new ESHomeRepo();
+                homes.Connect(db.App, "", "");
+                ESHome home = homes.GetOne(true);
+                string err = "";
+                string xml = home.GetUsersFromLDSNew(ref err, "(uid=" + li + ")");
+                Assert.Equal("", err);
+                Assert.Contains("DN=\"uid=" + li + "," + Base + "\"", xml);
+                Assert.DoesNotContain(zhang, xml);
+
+                home.LDPasswd = "wrong";
+                Assert.Equal("", home.GetUsersFromLDSNew(ref err));
+                Assert.NotEqual("", err);
+
+                ESSyncLdapRepo sync = new ESSyncLdapRepo();
+                sync.Connect(db.App, "", "");
+                ESSyncLdap task = null;
+                Assert.True(sync.LdapTimingSync(0, ref task), sync.ErrDescription);
+                ESUserRepo users = new ESUserRepo();
+                users.Connect(db.App, "", "");
+                ESUser u = users.GetOne(zhang, CESEnum_KeyName.esByNo);
+                Assert.NotNull(u);
+                Assert.Equal("Zhang " + zhang, u.Name);
+                Assert.Equal(zhang + "@es.test", u.Email);
+                Assert.Equal("uid=" + zhang + "," + Base, u.LdDn);
+                Assert.Equal(CommonLib.CESEnum_UserType.ldapUser, u.UType);
+                Assert.NotNull(users.GetOne(li, CESEnum_KeyName.esByNo));
+            }
+            finally
+            {
+                EsDatabase.Exec(db.Dba(), "update ES_HomeInfo set LdEnable = 0, LdHost = null");
+                slapd.Kill();
+            }
+        }
+
+        private static LdapEntry Entry(string dn, string classes, params string[] values)
+        {
+            LdapAttributeSet set = new LdapAttributeSet();
+            set.Add(new LdapAttribute("objectClass", classes.Split(',')));
+            foreach (string v in values)
+            {
+                int i = v.IndexOf('=');
+                set.Add(new LdapAttribute(v.Substring(0, i), v.Substring(i + 1)));
+            }
+            return new LdapEntry(dn, set);
+        }
+
+        /// <summary>slapd in the foreground with a directory of its own under dir, listening on 127.0.0.1:port.</summary>
+        private static Process StartSlapd(string dir, int port)
+        {
+            Directory.CreateDirectory(Path.Combine(dir, "db"));
+            string conf = Path.Combine(dir, "slapd.conf");
+            File.WriteAllText(conf, string.Join("\n",
+                "include /etc/ldap/schema/core.schema",
+                "include /etc/ldap/schema/cosine.schema",
+                "include /etc/ldap/schema/inetorgperson.schema",
+                "modulepath /usr/lib/ldap",
+                "moduleload back_mdb",
+                "database mdb",
+                "suffix \"" + Base + "\"",
+                "rootdn \"" + Admin + "\"",
+                "rootpw " + AdminPwd,
+                "directory " + Path.Combine(dir, "db"), ""));
+            Process p = Process.Start(new ProcessStartInfo("/usr/sbin/slapd", "-d 0 -f " + conf + " -h ldap://127.0.0.1:" + port + "/")
+            { UseShellExecute = false });
+            for (int i = 0; i < 100; i++)
+            {
+                try
+                {
+                    using (new TcpClient("127.0.0.1", port)) return p;
+                }
+                catch (SocketException)
+                {
+                    Thread.Sleep(100);
+                }
+            }
+            throw new Exception("slapd did not start on port " + port);
+        }
+    }
+}
