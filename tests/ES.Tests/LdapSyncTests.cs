@@ -76,6 +76,7 @@ namespace ES_Tests
             {
                 EsDatabase.Exec(db.Dba(), "update ES_HomeInfo set LdEnable = 0, LdHost = null");
                 slapd.Kill();
+                slapd.WaitForExit(5000);
             }
         }
 
