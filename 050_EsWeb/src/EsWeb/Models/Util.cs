@@ -602,6 +602,81 @@ namespace EsWeb.Models
             return dt;
         }
 
+        /// <summary>The rows of a cross table's statistics as a DataTable, each field's column captioned with its alias or name.</summary>
+        public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
+        {
+            var dt = rs.ToDataTable(GetLinkFldNames(tab.Fields));
+            foreach (DataColumn col in dt.Columns)
+            {
+                var f = FieldOfColumn(tab, col.ColumnName);
+                if (f != null) col.Caption = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
+            }
+            return dt;
+        }
+
+        /// <summary>The values of the table's fields shown in each field's data format (as a word form shows them, XmlWord.SetText).</summary>
+        public static DataTable AppendFmt(this DataTable dt, ESRtTable tab, CESTypeConnState st)
+        {
+            foreach (DataColumn col in dt.Columns)
+            {
+                var f = FieldOfColumn(tab, col.ColumnName);
+                if (f == null || (string.IsNullOrEmpty(f.DataFormat) && f.BaseType != CESEnum_BaseType.esBaseTypeDate)) continue;
+                foreach (DataRow row in dt.Rows)
+                {
+                    if (row[col] != DBNull.Value)
+                        row[col] = XmlWord.SetText(new WordData(f.BaseType, f.TimeFmt, row[col]) { DataFormat = f.DataFormat });
+                }
+            }
+            return dt;
+        }
+
+        /// <summary>
+        /// The table's picture and signature fields (when getPic or getOri) and file fields with a column "&lt;column&gt;_link"
+        /// beside each: the site path of the picture, written to the session's folder, or the names of the files.
+        /// </summary>
+        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, ESRtTable tab, bool getPic, bool getOri)
+        {
+            var picTypes = new[] { CESEnum_SpecialBaseType.pic, CESEnum_SpecialBaseType.signature };
+            var linkTypes = new[] { CESEnum_SpecialBaseType.file, CESEnum_SpecialBaseType.files };
+            var cols = dt.Columns.Cast<DataColumn>().Select(c => new { c.ColumnName, f = FieldOfColumn(tab, c.ColumnName) }).Where(c => c.f != null).ToList();
+            return AppendLinks(dt, st, (getPic || getOri) ? cols.Where(c => picTypes.Contains(c.f.SpecialBaseType)).Select(c => c.ColumnName).ToList() : new List<string>(),
+                cols.Where(c => linkTypes.Contains(c.f.SpecialBaseType)).Select(c => c.ColumnName).ToList());
+        }
+
+        /// <summary>A query's picture, signature and file fields with their "&lt;column&gt;_link" column (see the table's AppendLinks).</summary>
+        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, IEnumerable<cESQryFld> flds)
+        {
+            Func<cESQryFld, string> col = f => string.IsNullOrEmpty(f.Alias) ? f.FldName : f.Alias;
+            return AppendLinks(dt, st, flds.Where(f => f.IsPicFld || f.IsSignFld).Select(col).Where(dt.Columns.Contains).ToList(),
+                flds.Where(f => f.IsLinkFld).Select(col).Where(dt.Columns.Contains).ToList());
+        }
+
+        static DataTable AppendLinks(DataTable dt, CESTypeConnState st, List<string> picCols, List<string> linkCols)
+        {
+            Func<List<string>, List<string>> nos = cs => dt.Rows.Cast<DataRow>().SelectMany(r => cs.SelectMany(c => Convert.ToString(r[c]).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))).Distinct().ToList();
+            var picNos = nos(picCols);
+            var linkNos = nos(linkCols);
+            if (picNos.Count == 0 && linkNos.Count == 0) return dt;
+            var casePic = new ESCasePic();
+            casePic.Connect(st);
+            var pics = picNos.Count == 0 ? new Dictionary<string, string>() : casePic.GetPicsToLocal(string.Join(",", picNos), st.SesWorkDir());
+            var links = linkNos.Count == 0 ? new Dictionary<string, string>() : casePic.GetPicLinkFileName(CESEnum_PicOrLink.eLink, string.Join(",", linkNos));
+            foreach (var c in picCols.Concat(linkCols))
+            {
+                var found = picCols.Contains(c) ? pics.ToDictionary(p => p.Key, p => p.Value.MakeRelative()) : links;
+                var link = dt.Columns.Contains(c + "_link") ? dt.Columns[c + "_link"] : dt.Columns.Add(c + "_link", typeof(string));
+                foreach (DataRow row in dt.Rows)
+                    row[link] = string.Join(",", Convert.ToString(row[c]).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Where(found.ContainsKey).Select(n => found[n]));
+            }
+            return dt;
+        }
+
+        /// <summary>The field of the table whose values a data column holds (named F&lt;id&gt;, &lt;id&gt; or the field's name).</summary>
+        static ESRtField FieldOfColumn(ESRtTable tab, string col)
+        {
+            return tab.Fields.FirstOrDefault(f => col == f.LocalName || col == f.Id.ToString() || string.Equals(col, f.Name, StringComparison.OrdinalIgnoreCase));
+        }
+
         /// <summary>
         /// As ToDataTable; with treeFlds (the group columns in their order, "F1,F2") the rows become the tree of their
         /// distinct values (k the path of values joined by "/", v the value, fk the parent's k).
@@ -630,57 +705,6 @@ namespace EsWeb.Models
             return tree;
         }
 
-        /// <summary>
-        /// A cross table's rows (one a cell: _rcid, _rn, _cn and the values) as one row a record and row number, each value
-        /// in the column of its field and column number ("F12_3").
-        /// </summary>
-        public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
-        {
-            var cells = rs.ToDataTable();
-            if (!cells.Columns.Contains("_cn")) return cells;
-            var keys = cells.Columns.Cast<DataColumn>().Select(c => c.ColumnName).Where(c => c == "_rcid" || c == "_rn").ToList();
-            var values = cells.Columns.Cast<DataColumn>().Select(c => c.ColumnName).Where(c => c != "_cn" && !keys.Contains(c)).ToList();
-            var dt = new DataTable();
-            foreach (var k in keys) dt.Columns.Add(k, typeof(object));
-            var rows = new Dictionary<string, DataRow>();
-            foreach (DataRow cell in cells.Rows)
-            {
-                string key = string.Join("|", keys.Select(k => Convert.ToString(cell[k])));
-                if (!rows.TryGetValue(key, out var row))
-                {
-                    row = dt.NewRow();
-                    foreach (var k in keys) row[k] = cell[k];
-                    dt.Rows.Add(row);
-                    rows.Add(key, row);
-                }
-                foreach (var v in values)
-                {
-                    string col = v + "_" + Convert.ToString(cell["_cn"]);
-                    if (!dt.Columns.Contains(col)) dt.Columns.Add(col, typeof(object));
-                    row[col] = cell[v];
-                }
-            }
-            return dt;
-        }
-
-        /// <summary>
-        /// The picture and attachment cells of the table's fields (columns named by field id, "12" or "F12") as LinkVal:
-        /// the number, the file's name and its address in the session's folder; the picture columns stand in
-        /// ExtendedProperties["pics"].
-        /// </summary>
-        public static DataTable AppendLinks(this DataTable dt, CESTypeConnState st, ESRtTable tab, bool thumbShowInGrid = false, bool mouseEnterShowPic = false)
-        {
-            var pics = new List<string>();
-            var links = new List<string>();
-            foreach (DataColumn c in dt.Columns)
-            {
-                var f = tab?.Fields.Find(it => "F" + it.Id == c.ColumnName || it.Id.ToString() == c.ColumnName);
-                if (f?.BaseType == CESEnum_BaseType.esBaseTypePic) pics.Add(c.ColumnName);
-                else if (f?.BaseType == CESEnum_BaseType.esBaseTypeLink) links.Add(c.ColumnName);
-            }
-            return AppendLinks(dt, st, pics, links);
-        }
-
         /// <summary>As AppendLinks of a form's table, for the list fields fldIds of a standard list (columns "F12", or by the field's name).</summary>
         public static DataTable AppendLinks(DataTable dt, CESTypeConnState st, ListFlds flds, List<int> fldIds, bool thumbShowInGrid, bool mouseEnterShowPic)
         {
@@ -700,31 +724,6 @@ namespace EsWeb.Models
         public static DataTable AppendLinks(DataTable dt, CESTypeConnState st, string picFlds)
         {
             return AppendLinks(dt, st, picFlds.Split(',').Where(dt.Columns.Contains).ToList(), new List<string>());
-        }
-
-        private static DataTable AppendLinks(DataTable dt, CESTypeConnState st, List<string> pics, List<string> links)
-        {
-            dt.ExtendedProperties["pics"] = pics;
-            var cols = pics.Concat(links).ToList();
-            var nos = dt.Rows.Cast<DataRow>().SelectMany(r => cols.Select(c => Convert.ToString(r[c]))).Where(n => n != "").Distinct().ToList();
-            if (nos.Count == 0) return dt;
-            var casePic = new ESCasePic();
-            casePic.Connect(st);
-            string dir = st.SesWorkDir();
-            Directory.CreateDirectory(dir);
-            var files = casePic.GetPicsToLocal(string.Join(",", nos), dir);
-            foreach (DataRow r in dt.Rows)
-            {
-                foreach (var c in cols)
-                {
-                    string no = Convert.ToString(r[c]);
-                    if (no != "" && files.TryGetValue(no, out var path))
-                    {
-                        r[c] = new EsWeb.Utility.ESWebCore.LinkVal { No = no, Disp = Path.GetFileName(path), Path = path.MakeRelative() };
-                    }
-                }
-            }
-            return dt;
         }
 
         /// <summary>The standard list's date fields (base type 3) as dates, without a time of day when they hold none.</summary>
@@ -835,6 +834,28 @@ namespace EsWeb.Models
                 { "total", total }
             };
             return extra == null ? result : Mixin(result, extra);
+        }
+
+        /// <summary>
+        /// The rows of a group table (a column per group field, as a form's or list's group tree reads them) as a tree by
+        /// its columns: the distinct values of the first column, under each the distinct values of the next in its rows,
+        /// and so on; each node { id: the values from the root joined by tabs, text: its value, fld: its column, children }.
+        /// </summary>
+        public static List<object> MakeTree(this DataTable dt)
+        {
+            return GroupNodes(dt.Rows.Cast<DataRow>(), dt.Columns.Cast<DataColumn>().ToList(), 0, "");
+        }
+
+        static List<object> GroupNodes(IEnumerable<DataRow> rows, List<DataColumn> cols, int level, string path)
+        {
+            if (level >= cols.Count) return new List<object>();
+            return rows.GroupBy(r => Convert.ToString(r[cols[level]])).Select(g => (object)new
+            {
+                id = path + g.Key,
+                text = g.Key,
+                fld = cols[level].ColumnName,
+                children = GroupNodes(g, cols, level + 1, path + g.Key + "\t")
+            }).ToList();
         }
 
         /// <summary>The rows of table (k, v, fk) as a tree of StdTreeItemParam (Id, Name, Parent, Children).</summary>
