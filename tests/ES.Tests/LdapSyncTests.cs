@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net.Sockets;
 using System.Threading;
+using CLDBCommon;
 using Novell.Directory.Ldap;
 using Xunit;
 
@@ -60,8 +61,19 @@ namespace ES_Tests
 
                 ESSyncLdapRepo sync = new ESSyncLdapRepo();
                 sync.Connect(db.App, "", "");
-                ESSyncLdap task = null;
-                Assert.True(sync.LdapTimingSync(0, ref task), sync.ErrDescription);
+                // The user manager's settings page saves the task with its schedule.
+                ESSyncLdap task = sync.GetOne();
+                task.HasSche = true;
+                task.Schedule.Cycle = CESEnum_TimeUnit.tuDay;
+                task.Schedule.StartTime = DateTime.Now;
+                task.Schedule.EndTime = DateTime.Now.AddYears(1);
+                task.Schedule.Wks = "1111111";
+                task.Schedule.Months = "";
+                task.Schedule.TimesOneDay = 1;
+                task.Schedule.Interval = 1;
+                Assert.True(sync.Save(ref task), sync.ErrDescription);
+                Assert.NotEqual(0, sync.GetOne().Id);
+                Assert.True(sync.LdapTimingSync(task.Id, ref task), sync.ErrDescription);
                 ESUserRepo users = new ESUserRepo();
                 users.Connect(db.App, "", "");
                 ESUser u = users.GetOne(zhang, CESEnum_KeyName.esByNo);
