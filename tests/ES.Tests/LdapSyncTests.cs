@@ -86,9 +86,9 @@ namespace ES_Tests
             }
             finally
             {
-                EsDatabase.Exec(db.Dba(), "update ES_HomeInfo set LdEnable = 0, LdHost = null");
                 slapd.Kill();
                 slapd.WaitForExit(5000);
+                EsDatabase.Exec(db.Dba(), "update ES_HomeInfo set LdEnable = 0, LdHost = null");
             }
         }
 
