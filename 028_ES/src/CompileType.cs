@@ -744,6 +744,9 @@ public enum CESEnum_ProtectType : int {
     noProtect = 0,
     protectAll = 1,
     protectPartial = 2,
+    NoneProtect = noProtect,
+    AllProtect = protectAll,
+    PartProtect = protectPartial,
 }
 /// <summary>
 /// The numbers identify stored password formats, so keep existing values unchanged or saved
