@@ -138,9 +138,9 @@ Public Class frmDgn_TmpSelect
     Private Sub ShowTree()
         Dim AddNirvana As Boolean
         Dim classNameNew, path As String
+        tv.AddNode(CESEXPRESSION.TMP_MODE_RECENT, ResourceControl.LoadResString(VeltaVia.Res.C_RecentTmp))
         tv.AddNode(CESEXPRESSION.TMP_MODE_ALL, ResourceControl.LoadResString(VeltaVia.Res.C_AllTmp))
         tv.AddNode(CESEXPRESSION.TMP_MODE_NIRVANA, ResourceControl.LoadResString(VeltaVia.Res.C_NirvanaTmp))
-        tv.AddNode(CESEXPRESSION.TMP_MODE_RECENT, ResourceControl.LoadResString(VeltaVia.Res.C_RecentTmp))
 
         Dim nCnt As Integer = m_oTmps.Count
         With m_oTmps

@@ -1,0 +1,51 @@
+''' <summary>The template dialogs (frmDgn_Tmp*) on templates of the core (EsDatabase.NewTemplate), as the signed-in designer.</summary>
+<Collection("ES database")>
+Public Class TemplateDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>Clicks OK; a dialog that stays open is closed, so its test fails rather than waits.</summary>
+    Private Shared Sub Ok(dlg As Form)
+        CType(dlg.Controls.Find("btnOK", True).Single(), Button).PerformClick()
+        If dlg.Visible Then dlg.Close()
+    End Sub
+
+    ''' <summary>Picking a template to fill (CMControl.ShowForm_SelectTmpToFill's dialog): the templates of the
+    ''' repository under "all", the recently used ones first when there are any.</summary>
+    <Fact>
+    Public Sub SelectingATemplateReturnsItsIdAndName()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim first As cTmp = db.NewTemplate(st, table)
+        Dim second As cTmp = db.NewTemplate(st, table)
+        ' The templates the caller hands in (SimpleQry.GetTmps, the user's templates).
+        Dim tmps As New cTmps()
+        tmps.Add(first.RtId, first)
+        tmps.Add(second.RtId, second)
+
+        Dim nodes As New List(Of String)
+        Dim dlg As New frmDgn_TmpSelect()
+        AddHandler dlg.Shown, Sub()
+                                  Dim tv As Ocx11.MyTree = CType(dlg.Controls.Find("tv", True).Single(), Ocx11.MyTree)
+                                  For Each node As TreeNode In tv.Nodes
+                                      nodes.Add(node.Name)
+                                  Next
+                                  Ok(dlg)
+                              End Sub
+        Dim rtId As String = second.RtId, rtName As String = ""
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmps, "", rtId, rtName))
+        Assert.Equal(second.RtId, rtId)
+        Assert.Equal(second.Name, rtName)
+        ' No recent templates: the tree begins with "all"; the unclassified ones stand under "nirvana".
+        Assert.Equal({CESEXPRESSION.TMP_MODE_ALL, CESEXPRESSION.TMP_MODE_NIRVANA}, nodes.ToArray())
+
+        dlg = New frmDgn_TmpSelect()
+        AddHandler dlg.Shown, Sub() Ok(dlg)
+        rtId = ""
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmps, first.RtId, rtId, rtName))
+        Assert.Equal(first.RtId, rtId)
+    End Sub
+End Class
