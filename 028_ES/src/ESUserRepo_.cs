@@ -1093,6 +1093,24 @@ public partial class ESUserRepo : BOSet
         return users;
     }
 
+    /// <summary>The designers (administrators among them) that the designer userId of deptId and orgId may name, keyed
+    /// by lower-case login: all of them, as the schema keeps no organisation of a user; null on an error.</summary>
+    public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
+    {
+        ClearValuesAndFilter();
+        if (!GetList(true, false, "", false))
+        {
+            return null;
+        }
+        ESUsers users = new ESUsers();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+        {
+            ESUser u = getBoClone(i);
+            if (u.IsDesigner) users.Add(u.Login.ToLower(), u, u.Id);
+        }
+        return users;
+    }
+
     /// <summary>The ids, in this database, of the users linked to the global users in the comma list linkIds.</summary>
     public string GetUserIdsInApp(string linkIds)
     {

@@ -53,6 +53,7 @@ namespace CLDBCommon
         opRepeat = 11,
         opCount = 12,
         opIn = 13,
+        eq = opEqual, // SimpleQry's spelling (CESEnum_BinaryCompare)
     }
 
     //消息类型
