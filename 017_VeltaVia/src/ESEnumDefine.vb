@@ -44,6 +44,9 @@ Public Enum CESEnum_TabStyle
 
     cross = 4
 
+    ''' <summary>frmDgn_FldProp's name of style 2 ("2集成表").</summary>
+    ChildTable = byRow
+
 End Enum
 
 ''' <summary>

@@ -161,6 +161,8 @@ public enum CESEnum_BaseType : int {
     esbYes = esBaseTypeNum,
     // The spellings of MiviBex.BLL.
     BT_FLOAT = esBaseTypeNum, BT_STRING = esBaseTypeString, BT_DATE = esBaseTypeDate, BT_TEXT = esBaseTypeNText,
+    // VeltaVia's frmDgn_FldProp.
+    text = esBaseTypeString, Finger = esBaseTypeFpTmp,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -411,6 +413,9 @@ public enum CESEnum_FldMeanForFpMatch : int {
     kMatchDeptNo = 2,
     kMatchDeptFullName = 3,
     kMatchRoleName = 4,
+    // VeltaVia's frmDgn_FldProp, in the same order.
+    FldMeanRep = kMatchUserName, FldMeanCol = kMatchUserLogin, FldMeanSeq = kMatchDeptNo, FldMeanPage = kMatchDeptFullName,
+    FldMeanLength = kMatchRoleName,
 }
 public enum CESEnum_FontClass : int {
     Normal = 1,
@@ -768,6 +773,8 @@ public enum CESEnum_RtnTypeOnFpMatched : int {
     kRtnUserName = 0,
     kRtnUserLogin = 1,
     kRtnConst = 2,
+    // VeltaVia's frmDgn_FldProp, in the same order.
+    None = kRtnUserName, IDKey = kRtnUserLogin, Content = kRtnConst,
 }
 public enum CESEnum_RuleQryStopCondJudgeAt : int {
     AfterExec = 0,
@@ -781,6 +788,9 @@ public enum CESEnum_ScopeOfFpMatch : int {
     Fp_Match_Of_Flow_Users = kUsersThisWiTodo,
     Fp_Match_Of_Same_Line_With_Other_Table = kUsersInFldScope,
     don_t_Match_fingerprint = kUserOnThisSession,
+    // VeltaVia's frmDgn_FldProp (its options login, all, to do, field).
+    ChkScopeFPHand = kUserOnThisSession, ChkScopeAll = kUsersCanLoginWithFp, ChkScopeDealWith = kUsersThisWiTodo,
+    ChkScopeFldMean = kUsersInFldScope,
 }
 public enum CESEnum_ShowDoneWi : int {
     all = 0,

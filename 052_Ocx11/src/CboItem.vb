@@ -35,4 +35,9 @@ Public Class CboItem
         End Set
     End Property
 
+    ''' <summary>The text a list shows when its DisplayMember names no member of CboItem (frmDgn_FldProp's "Name").</summary>
+    Public Overrides Function ToString() As String
+        Return m_sText
+    End Function
+
 End Class

@@ -1,0 +1,53 @@
+''' <summary>The table and field design dialogs on a template table of the core (EsDatabase.NewTemplate), as the signed-in
+''' designer.</summary>
+<Collection("ES database")>
+Public Class TableDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>A field's properties (frmDgn_Tables' dialog): the new name, prompt and flags go into the field and
+    ''' are saved with it.</summary>
+    <Fact>
+    Public Sub FieldPropertiesAreWrittenIntoTheField()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome()
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        ' The template's tables as frmDgn_Tables reads them.
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        Assert.NotNull(tables)
+        table = tables.Item(table.Name)
+        Dim field As ESRtField = table.Fields.Item(0)
+        ' The data types the designer picks from: the field's, and the identity type that the list leaves out.
+        Dim ddRepo As New ESDataDomainRepo()
+        ddRepo.Connect(st, "", "")
+        Dim text As New ESDataDomain With {.Name = db.Unique("Text"), .BaseType = CESEnum_BaseType.esBaseTypeString, .DataLen = 50}
+        Dim identity As New ESDataDomain With {.Name = db.Unique("Id"), .BaseType = CESEnum_BaseType.esBaseTypeNum, .IsIdentity = True}
+        Assert.True(ddRepo.Save(text), ddRepo.ErrDescription)
+        Assert.True(ddRepo.Save(identity), ddRepo.ErrDescription)
+        field.DataType = text.Name
+
+        Dim dlg As New frmDgn_FldProp()
+        AddHandler dlg.Shown, Sub()
+                                  dlg.Controls.Find("txtFldName", True).Single().Text = "Article"
+                                  dlg.Controls.Find("txtPrompt", True).Single().Text = "What is ordered"
+                                  CType(dlg.Controls.Find("chkNotNull", True).Single(), CheckBox).Checked = True
+                                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim result As DialogResult = dlg.ShowAndReturn(field, table, tables, 0)
+        Assert.Empty(watch.Seen)
+        Assert.Equal(DialogResult.OK, result)
+        Assert.Equal("Article", field.Name)
+        Assert.Equal("What is ordered", field.Prompt)
+        Assert.True(field.NotNull)
+        ' Saved at once (cESM.SaveTabFld): the table read again has the renamed field.
+        Dim saved As ESRtField = repo.GetAll(tmp.RtId, True, False, False).Item(table.Name).Fields.Item("Article")
+        Assert.Equal("What is ordered", saved.Prompt)
+    End Sub
+End Class
