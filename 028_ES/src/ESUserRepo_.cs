@@ -1094,7 +1094,7 @@ public partial class ESUserRepo : BOSet
     }
 
     /// <summary>The designers (administrators among them) that the designer userId of deptId and orgId may name, keyed
-    /// by lower-case login: all of them, as the schema keeps no organisation of a user; null on an error.</summary>
+    /// by name (frmDgn_TmpDesigner looks them up so): all of them, as the schema keeps no organisation of a user; null on an error.</summary>
     public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
     {
         ClearValuesAndFilter();
@@ -1106,7 +1106,7 @@ public partial class ESUserRepo : BOSet
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
             ESUser u = getBoClone(i);
-            if (u.IsDesigner) users.Add(u.Login.ToLower(), u, u.Id);
+            if (u.IsDesigner) users.Add(u.Name, u, u.Id);
         }
         return users;
     }

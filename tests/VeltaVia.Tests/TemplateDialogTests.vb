@@ -48,4 +48,34 @@ Public Class TemplateDialogTests
         Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmps, first.RtId, rtId, rtName))
         Assert.Equal(first.RtId, rtId)
     End Sub
+
+    ''' <summary>The template's sheet protection (frmDgn_TmpProp's dialog): the ticked sheets are protected, and the
+    ''' template is partly protected when some of its sheets are.</summary>
+    <Fact>
+    Public Sub ProtectingOneOfTwoSheetsProtectsTheTemplateInPart()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        ' Two sheets, as the template's save writes them.
+        For Each sheet As Integer In {1, 2}
+            EsDatabase.Exec(db.Dba(), "insert into ES_TmpSheet (RtId, SheetId, SheetNo, SheetName, IfProtect) values ('" &
+                            tmp.RtId & "', " & sheet & ", 'S" & sheet & "', 'Sheet" & sheet & "', 0)")
+        Next
+
+        Dim dlg As New frmDgn_TmpProtect()
+        AddHandler dlg.Shown, Sub()
+                                  Dim grd As Ocx11.MyGrid = CType(dlg.Controls.Find("grdProtect", True).Single(), Ocx11.MyGrid)
+                                  grd.Rows(1).Cells(1).Value = True
+                                  Ok(dlg)
+                              End Sub
+        Dim protect As CESEnum_ProtectType = CESEnum_ProtectType.noProtect
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmp.RtId, protect))
+        Assert.Equal(CESEnum_ProtectType.protectPartial, protect)
+
+        Dim repo As New cTmpRepo()
+        repo.Connect(st, "", "")
+        Dim read As New cTmp With {.RtId = tmp.RtId}
+        Assert.True(repo.GetSheets(read), repo.ErrDescription)
+        Assert.Equal({False, True}, read.Sheets.Cast(Of cTmpSheet).OrderBy(Function(x) x.Id).Select(Function(x) x.IfProtect).ToArray())
+    End Sub
 End Class
