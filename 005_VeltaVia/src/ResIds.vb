@@ -7,9 +7,6 @@ Public Module ResIds
     Public Const FILE_STD_ID As String = "FILE_STD_ID"
     Public Const FILE_MAX_ID As String = "FILE_MAX_ID"
     Public Const FILE_NEXT_ID As String = "FILE_NEXT_ID"
-    ' frmDgn_ViewClass's name checks
-    Public Const gc_sLanguageEmpty As String = "gc_sLanguageEmpty"
-    Public Const gc_sLanguageBadName As String = "gc_sLanguageBadName"
     ' modValid
     Public Const errMsg_ItemCanntPrefix As String = "errMsg_ItemCanntPrefix"
     Public Const PromptText_txtCannotBlank As String = "PromptText_txtCannotBlank"
