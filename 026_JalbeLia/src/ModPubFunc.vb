@@ -13,11 +13,11 @@ Module ModPubFunc
     ''' </summary>
     Function GetExp(fileFormat As CESEnum_fileFormat) As String
         Select Case fileFormat
-            Case CESEnum_fileFormat.ESFF_XLSX
+            Case CESEnum_fileFormat.Xlsx
                 Return "xlsx"
-            Case CESEnum_fileFormat.ESFF_XLSM
+            Case CESEnum_fileFormat.Xlsm
                 Return "xlsm"
-            Case CESEnum_fileFormat.ESFF_XLSB
+            Case CESEnum_fileFormat.Xlsb
                 Return "xlsb"
             Case Else
                 Return "xls"
@@ -47,7 +47,7 @@ Module ModPubFunc
     ''' Converts a spreadsheet date serial to "yyyy-MM-dd H:m:s", with time parts not zero-padded.
     ''' Non-numeric or negative input returns "". Example: 61.5 gives "1900-03-01 12:0:0".
     ''' </summary>
-    Public Function F_NumToDate(ByVal x As Object, Optional ByVal fmt As Integer = 0, Optional ByVal timeFmt As CESEnum_TimeFmt = CESEnum_TimeFmt.ESTF_HH_MM_SS) As String
+    Public Function F_NumToDate(ByVal x As Object, Optional ByVal fmt As Integer = 0, Optional ByVal timeFmt As CESEnum_TimeFmt = CESEnum_TimeFmt.DateOrTime) As String
         Dim dt As Date
         Dim strD As String
         Dim MSecond As Integer
@@ -95,7 +95,7 @@ Module ModPubFunc
 
 
         If fmt = 1 Then
-            strD = Format(Year(dt) & "-" & Month(dt) & "-" & Day(dt), "yyyy-MM-dd")
+            strD = Format(Year(dt) & "-" & Month(dt) & "-" & DateAndTime.Day(dt), "yyyy-MM-dd")
         Else
             strD = Format(dt, "yyyy-MM-dd")
         End If
@@ -116,12 +116,12 @@ Module ModPubFunc
 
         strT = mp4l & ":" & mp4m & ":" & mp4s
 
-        If timeFmt = CESEnum_TimeFmt.ESTF_Not Then
+        If timeFmt = CESEnum_TimeFmt.PureDate Then
             strT = "0:0:0"
         End If
 
         ' The date part is replaced with 1899-12-30 and the computed time is kept.
-        If timeFmt = CESEnum_TimeFmt.OnlyDate Then
+        If timeFmt = CESEnum_TimeFmt.PureTime Then
             strD = "1899-12-30"
         End If
         F_NumToDate = strD & " " & strT
