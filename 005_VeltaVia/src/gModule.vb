@@ -6,7 +6,7 @@ Imports ES_CHAR
 ''' Process-wide session state for the current user, home, operator and connection, shared by
 ''' all code in this namespace.
 ''' </summary>
-Module gModule
+Public Module gModule
     Public g_oEMnew As cESM                   ' 实体管理器
     Public goUser As ESUser
     Public g_oHome As ESHome

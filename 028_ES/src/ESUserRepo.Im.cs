@@ -78,6 +78,20 @@ public partial class ESUserRepo : BOSet
         }
     }
 
+    /// <summary>
+    /// The users who may design templates (IsDesigner), keyed by login, as the client's look-ups list them; an
+    /// organisation id above 0 keeps that organisation's. Null on an error.
+    /// </summary>
+    public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
+    {
+        ESUsers all = GetAll();
+        if (all == null) return null;
+        ESUsers us = new ESUsers();
+        foreach (ESUser u in all)
+            if (u.IsDesigner && (orgId <= 0 || u.OrgId == orgId) && !us.ContainsKey(u.Login)) us.Add(u.Login, u, u.Id);
+        return us;
+    }
+
     /// <summary>The contacts of userId, those of group grpName only when it is given.</summary>
     public ImUserContacts GetImUserContact(int userId, string grpName)
     {
