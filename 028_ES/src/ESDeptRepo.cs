@@ -53,7 +53,7 @@ public class ESDeptRepo : BOSet
     {
         ClearValues();
         MainTable.SetFilter("DeptNo", deptNo);
-        if (!GetOne(true) || MainTable.RecordNum == 0)
+        if (!GetOne(onlyGetMainTable: true) || MainTable.RecordNum == 0)
         {
             return null;
         }
@@ -66,7 +66,7 @@ public class ESDeptRepo : BOSet
     {
         ClearValues();
         MainTable.SetFilter("DeptId", deptId);
-        if (!GetOne(true) || MainTable.RecordNum == 0)
+        if (!GetOne(onlyGetMainTable: true) || MainTable.RecordNum == 0)
         {
             return null;
         }
