@@ -261,6 +261,27 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>
+    /// The numbered pictures written into path (GetPicsToLocal), each with a thumbnail beside it ("t_" and its file
+    /// name, at most 64 pixels a side): number → (thumbnail, picture), the picture empty unless withOri.
+    /// </summary>
+    public Dictionary<string, Tuple<string, string>> GetThumbAndOriToLocal(string nos, string path, bool withOri)
+    {
+        Dictionary<string, Tuple<string, string>> r = new Dictionary<string, Tuple<string, string>>();
+        foreach (KeyValuePair<string, string> p in GetPicsToLocal(nos, path))
+        {
+            string thumb = Path.Combine(path, "t_" + Path.GetFileName(p.Value));
+            using (System.Drawing.Image img = System.Drawing.Image.FromFile(p.Value))
+            {
+                double k = Math.Min(1.0, 64.0 / Math.Max(img.Width, img.Height));
+                using (System.Drawing.Image t = img.GetThumbnailImage(Math.Max(1, (int)(img.Width * k)), Math.Max(1, (int)(img.Height * k)), null, IntPtr.Zero))
+                    t.Save(thumb, System.Drawing.Imaging.ImageFormat.Png);
+            }
+            r[p.Key] = Tuple.Create(thumb, withOri ? p.Value : "");
+        }
+        return r;
+    }
+
+    /// <summary>
     /// Writes the files of the numbered links into path, under their file name (or the one
     /// fileNames gives for the number); returns number → file path.
     /// </summary>

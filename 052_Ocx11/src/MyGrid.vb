@@ -208,6 +208,16 @@ Imports System.Xml
         End Set
     End Property
 
+    ''' <summary>
+    ''' Settings a dialog's designer gives the grid: pasting into pop-up cells (this grid pastes into none), a click on a
+    ''' cell checking its row and Ctrl/Shift selection checking rows (the dialogs that set them check rows themselves),
+    ''' and rows dragged by their header only (see MyGrid_MouseDown).
+    ''' </summary>
+    Public Property CanPaste2Popup As Boolean
+    Public Property ClickCellToChecked As Boolean
+    Public Property CtrlShiftSelectMode As Boolean
+    Public Property DragOnlyRowHeader As Boolean
+
     ''需要checkbox时，先AddColEx第一列，用法
     ''MyGrid1.AddColEx "名字", 100, eStyleCheckBox, 5,, vbLeftJustify, False, True, True, "NAME"
     Private m_bChkMultiSelect As Boolean
@@ -2479,7 +2489,7 @@ L0:
         Dim hti As HitTestInfo = HitTest(e.X, e.Y)
         m_iIndexToDrag = hti.RowIndex
         m_arrOnMouseDownSelectedRowIndexs = Nothing
-        If Not ValidR_(m_iIndexToDrag) Then
+        If Not ValidR_(m_iIndexToDrag) OrElse (DragOnlyRowHeader AndAlso hti.Type <> DataGridViewHitTestType.RowHeader) Then
             m_oDragBoxFromMouseDown = Rectangle.Empty
             Return
         End If

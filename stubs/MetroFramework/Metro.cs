@@ -68,6 +68,15 @@ namespace MetroFramework.Controls
         public bool ShowClearButton { get; set; }
         public Color WaterMarkColor { get; set; }
         public Font WaterMarkFont { get; set; }
+
+        // As on Windows, TextChanged only when the text changes (Mono's SelectedText = "" raises it on an empty box).
+        private string m_lastText = "";
+        protected override void OnTextChanged(System.EventArgs e)
+        {
+            if (Text == m_lastText) return;
+            m_lastText = Text;
+            base.OnTextChanged(e);
+        }
     }
 }
 

@@ -15,6 +15,16 @@ Namespace ObtaTor
                 FormBorderStyle = If(value, FormBorderStyle.Sizable, FormBorderStyle.FixedDialog)
             End Set
         End Property
+
+        ''' <summary>Whether the dialog shows its title bar (a drop-down shows none).</summary>
+        Public Property DisplayHeader As Boolean
+            Get
+                Return FormBorderStyle <> FormBorderStyle.None
+            End Get
+            Set(value As Boolean)
+                FormBorderStyle = If(value, FormBorderStyle.FixedDialog, FormBorderStyle.None)
+            End Set
+        End Property
     End Class
 
     ''' <summary>

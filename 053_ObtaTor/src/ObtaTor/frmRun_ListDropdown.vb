@@ -255,8 +255,10 @@ L1:
     ''' <remarks></remarks>
 #Region "重新计算宽度和高度"
     Private Sub ReCalcGridNHeightAndWidth()
-        Dim gridColWidth = Me.grd.Columns.GetColumnsWidth(DataGridViewElementStates.Visible)
-        Dim gridLastColWidth = Me.grd.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None).Width
+        ' Visible columns by their Visible property: Mono's GetColumnsWidth/GetLastColumn find none by the Visible state.
+        Dim visibleCols = Me.grd.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible)
+        Dim gridColWidth = visibleCols.Sum(Function(c) c.Width)
+        Dim gridLastColWidth = visibleCols.Last().Width
 
         ' The last visible column's width is left out and 10 px is added. Example: columns 100, 80
         ' and 200 give 100 + 80 + 200 - 200 + 10 = 190.
@@ -362,7 +364,8 @@ L1:
         Dim dt As System.Data.DataTable = TransData.TransRs(mRecordset, "", Nothing, 0, 0)
         LoadThumb(dt)
 
-        Me.grd.SetDataSource(dt, hidedCol, "", SortOrder.None, _colFormat, True, dViewData, "", Nothing)
+        Me.grd.SetDataSource(dt, hidedCol, "", SortOrder.None, New Hashtable(_colFormat))
+        dViewData = dt.DefaultView
 
         Me.grd.ClearSelection()
 
