@@ -62,7 +62,7 @@ public class ESDeptRepo : BOSet
     {
         ClearValues();
         MainTable.SetFilter("DeptNo", deptNo);
-        if (!GetOne(true) || MainTable.RecordNum == 0)
+        if (!GetOne(onlyGetMainTable: true) || MainTable.RecordNum == 0)
         {
             return null;
         }
@@ -75,7 +75,7 @@ public class ESDeptRepo : BOSet
     {
         ClearValues();
         MainTable.SetFilter("DeptId", deptId);
-        if (!GetOne(true) || MainTable.RecordNum == 0)
+        if (!GetOne(onlyGetMainTable: true) || MainTable.RecordNum == 0)
         {
             return null;
         }
