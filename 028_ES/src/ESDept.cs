@@ -117,5 +117,7 @@ public class ESDept : BOItem
 /// </summary>
 public class ESDepts : BOList<ESDept>
 {
-
+    /// <summary>The department under its number (the list's key), as Item(key).</summary>
+    [System.Runtime.CompilerServices.IndexerName("ItemByKey")]
+    public ESDept this[string key] { get { return Item(key); } }
 }

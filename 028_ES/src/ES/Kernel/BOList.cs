@@ -148,10 +148,6 @@ namespace ES.Kernel
             return item;
         }
         
-        /// <summary>The item under the key, as Item(key).</summary>
-        [System.Runtime.CompilerServices.IndexerName("ItemByKey")]
-        public T this[string key] { get { return Item(key); } }
-
         public T ItemById(int id)
         {
             string key;
