@@ -474,10 +474,10 @@ namespace EsWeb.WebService
             CESType_FilterRule queryCon;
             queryCon = new CESType_FilterRule();
             queryCon.rtIds = oWebBook.thisBook.RtId;
-            queryCon.RuleType = ((int)CESEnum_RuleType.esRtMidMM ).ToString() + "," + ((int)CESEnum_RuleType.esRtLast).ToString();
+            queryCon.RuleType = ((int)Enum_RuleType.eRuleQry ).ToString() + "," + ((int)Enum_RuleType.eRuleQrySimple).ToString();
             // A nonpositive wftId is sent as 0.
             queryCon.wftId = oWebBook.thisBook.wftId > 0 ? oWebBook.thisBook.wftId : 0;
-            queryCon.Op = (!oWebBook.thisBook.IsNew ? (int)CESEnum_RuleOp.esRop_Edit : (int)CESEnum_RuleOp.esRop_New).ToString();
+            queryCon.Op = (!oWebBook.thisBook.IsNew ? (int)Enum_esRuleOp.eFill_PreSave_upd : (int)Enum_esRuleOp.eFill_PreSave_new).ToString();
 
             rules = rRepo.GetAll(queryCon);
             // If the query fails or finds nothing, useIds stays empty and the list passed to

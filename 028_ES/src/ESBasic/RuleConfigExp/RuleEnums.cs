@@ -220,9 +220,6 @@ namespace ESBasic.RuleConfigExp
         /// This jumps to 30, so 23 to 29 name no member.
         /// </summary>
         eLockExp = 30,
-        // EsWeb's spellings (CESEnum_RuleType): the query rules applied before a save
-        esRtMidMM = eRuleQry,
-        esRtLast = eRuleQrySimple,
     }
 
     public enum Enum_ScenarioLayout
@@ -367,22 +364,6 @@ namespace ESBasic.RuleConfigExp
         esRuleUsePreSave = eFill_PreSave_upd,
         nonNewBook = eFill_Upd,
         tmpSaveBook = eFill_Upd_tempSaveed,
-        // EsWeb's spellings (CESEnum_RuleOp)
-        AfterInput = eFill_Auto,
-        Menulike = eFill_Manual,
-        BookCreated = eFill_New,
-        UserOpen = eFill_Upd,
-        ValidateDataExists = eFill_Upd,
-        IsOnline = eFill_ReadOnly,
-        BeforeSaveDisplayNew = eFill_PreSave_new,
-        SelForReport = eFill_Upd_tempSaveed,
-        BeforeSaveDisplayOld = eFill_PreSave_upd,
-        IntervalFill = eFill_Interval,
-        esRop_New = eFill_PreSave_new,
-        esRop_Edit = eFill_PreSave_upd,
-        HLinkDerived = eSave_FstSave,
-        ReserveDerived = eSave,
-        Manul = eUpd_Manual,
     }
 
     /// <summary>

@@ -651,7 +651,7 @@ namespace EsWeb.Utility.ESWebCore
         {
             // Returns null rather than an empty list when op lacks AfterInput, so callers must
             // check for null.
-            if (!Util.HasIntersection(op, ((int)CESEnum_RuleOp.AfterInput).ToString(), ",")) return null;
+            if (!Util.HasIntersection(op, ((int)Enum_esRuleOp.eFill_Auto).ToString(), ",")) return null;
             var fLstRtn = GetSpecPara(ruleSpec);
             return fLstRtn;
         }
@@ -682,8 +682,8 @@ namespace EsWeb.Utility.ESWebCore
 
             // Manual rules are query rules with Menulike that are not AppVBA, plus update rules
             // with Manul, all ordered by AppOrder.
-            var ruleManuls = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, ((int)CESEnum_RuleOp.Menulike).ToString(), ",") && !r.AppVBA).Cast<cRuleBase>().
-                Union(this.m_oRuleUpds.Where(r => Util.HasIntersection(r.Op, ((int)CESEnum_RuleOp.Manul).ToString(), ","))).OrderBy(r => r.AppOrder).Select(r => new CaseBookRuleManul()
+            var ruleManuls = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, ((int)Enum_esRuleOp.eFill_Manual).ToString(), ",") && !r.AppVBA).Cast<cRuleBase>().
+                Union(this.m_oRuleUpds.Where(r => Util.HasIntersection(r.Op, ((int)Enum_esRuleOp.eUpd_Manual).ToString(), ","))).OrderBy(r => r.AppOrder).Select(r => new CaseBookRuleManul()
                 {
                     Id = r.RuleId,
                     Name = r.RuleName,
@@ -693,7 +693,7 @@ namespace EsWeb.Utility.ESWebCore
                     Desc = r.AppHide ? "" : Util.ToJsonNode(r.RuleDesc)
                 });
             thisBook.RulesManul = new List<CaseBookRuleManul>(ruleManuls);
-            var rulesIntervals = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, ((int)CESEnum_RuleOp.IntervalFill).ToString(), ",")).Select(r => new CaseBookRuleInterval()
+            var rulesIntervals = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, ((int)Enum_esRuleOp.eFill_Interval).ToString(), ",")).Select(r => new CaseBookRuleInterval()
             {
                 Id = r.RuleId,
                 Name = r.RuleName,
@@ -702,7 +702,7 @@ namespace EsWeb.Utility.ESWebCore
                 CanStart = string.IsNullOrEmpty(r.StartCondText) || ExecStartCond(r.RuleId)
             });
             thisBook.RulesInterval = new List<CaseBookRuleInterval>(rulesIntervals);
-            var rulesPreSave = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, ((int)(thisBook.IsNew ? CESEnum_RuleOp.BeforeSaveDisplayNew : CESEnum_RuleOp.BeforeSaveDisplayOld)).ToString(), ",")).Select(r => new CaseBookRule()
+            var rulesPreSave = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, ((int)(thisBook.IsNew ? Enum_esRuleOp.eFill_PreSave_new : Enum_esRuleOp.eFill_PreSave_upd)).ToString(), ",")).Select(r => new CaseBookRule()
             {
                 Id = r.RuleId,
                 Name = r.RuleName
@@ -710,12 +710,12 @@ namespace EsWeb.Utility.ESWebCore
             thisBook.RulesPreSave = new List<CaseBookRule>(rulesPreSave);
             if (thisBook.isWps)
             {
-                // The open-time op combines UserOpen and ValidateDataExists. SelForReport is added
+                // The open-time op is that of a book that is not new; the temp-saved book's op is added
                 // when the book was temp-saved.
-                string op = ((int)(CESEnum_RuleOp.UserOpen | CESEnum_RuleOp.ValidateDataExists)).ToString() + (thisBook.WiIsTempSaved ? "," + ((int)CESEnum_RuleOp.SelForReport).ToString() : "");
-                if (thisBook.IsNew) op = ((int)CESEnum_RuleOp.BookCreated).ToString();
+                string op = ((int)Enum_esRuleOp.nonNewBook).ToString() + (thisBook.WiIsTempSaved ? "," + ((int)Enum_esRuleOp.tmpSaveBook).ToString() : "");
+                if (thisBook.IsNew) op = ((int)Enum_esRuleOp.NewBook).ToString();
                 // Read-only overrides the new-book op because it is applied last.
-                if(thisBook.IsReadOnly) op = ((int)CESEnum_RuleOp.IsOnline).ToString();
+                if(thisBook.IsReadOnly) op = ((int)Enum_esRuleOp.ReadOnlyBook).ToString();
                 var rulesOnOpen = this.m_oRuleQrys.Where(r => Util.HasIntersection(r.Op, op, ",")).Select(r => new CaseBookRule()
                 {
                     Id = r.RuleId,
@@ -727,8 +727,8 @@ namespace EsWeb.Utility.ESWebCore
                 // Save-time update rules are listed only for writable books.
                 if (!thisBook.IsReadOnly)
                 {
-                    string opBit2 = ((int)CESEnum_RuleOp.ReserveDerived).ToString();
-                    if (thisBook.IsNew) opBit2 += ","+((int)CESEnum_RuleOp.HLinkDerived).ToString();
+                    string opBit2 = ((int)Enum_esRuleOp.eSave).ToString();
+                    if (thisBook.IsNew) opBit2 += ","+((int)Enum_esRuleOp.eSave_FstSave).ToString();
                     // Derived-op rules always qualify. Others qualify only with a non-negative
                     // RuleId and a match on the open-time op.
                     var updRules = this.m_oRuleUpds.Where(r => Util.HasIntersection(r.Op, opBit2, ",") ||( Util.IntVal(r.RuleId) >= 0 && Util.HasIntersection(r.Op, op, ","))).Select(r => new CaseBookRule()
