@@ -73,7 +73,10 @@ public class ESDeptRepo : BOSet
         return GetDept(0);
     }
 
-    /// <summary>Departments under superId (-1: all), limited to the comma list deptIds when it is given; null on an error.</summary>
+    /// <summary>
+    /// Departments under superId (-1: all), limited to the comma list deptIds when it is given, keyed by their number
+    /// (as the callers look "_root" up); null on an error.
+    /// </summary>
     public ESDepts GetList(int superId = -1, string deptIds = "")
     {
         ClearValues();
@@ -93,7 +96,7 @@ public class ESDeptRepo : BOSet
         for (int i = 0; i < MainTable.RecordNum; i++)
         {
             ESDept d = GetDept(i);
-            list.Add(d.Id.ToString(), d, d.Id);
+            list.Add(d.No, d, d.Id);
         }
         return list;
     }

@@ -97,6 +97,21 @@ namespace EsWeb.Tests
             Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", stranger)["errcode"]);
         }
 
+        /// <summary>The master-data bus's user sync (POST MDMUser): a user that left (DESC9 LOFF) is disabled in each application.</summary>
+        [Fact]
+        public void MdmUserSyncDisablesAUserThatLeft()
+        {
+            ESUser u = m_site.NewUser("md" + Guid.NewGuid().ToString("N").Substring(0, 8), "Pw-12345");
+            string body = JsonConvert.SerializeObject(new { esbInfo = new { instId = "1" }, requestInfo = new { ESB = new { DATA = new { DATAINFOS = new { PUUID = "p1",
+                DATAINFO = new[] { new { CODE = "c1", UUID = "u1", DESC6 = u.Login, DESC9 = "LOFF" } } } } } } });
+            using (var c = m_site.Client())
+            {
+                string answer = c.PostAsync("MDMUser", new StringContent(body, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result;
+                Assert.True(answer.Contains("\"SYNSTATUS\":\"0\""), answer);
+            }
+            Assert.Equal(2, Convert.ToInt32(m_site.Scalar("select AccState from ES_User where UserLogin = '" + u.Login + "'")));
+        }
+
         /// <summary>The mobile site's settings before a login (MbLoginController.GetConfig), for the application named.</summary>
         [Fact]
         public void GetConfigGivesTheMobileSettingsBeforeALogin()
