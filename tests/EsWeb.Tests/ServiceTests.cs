@@ -97,6 +97,21 @@ namespace EsWeb.Tests
             Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", stranger)["errcode"]);
         }
 
+        /// <summary>A page behind a user's session (the global JwtAuth filter) answers 403 without a token and with a forged one.</summary>
+        [Fact]
+        public void PagesBehindTheSessionRefuseCallsWithoutAValidToken()
+        {
+            using (var c = m_site.Client())
+            {
+                var plain = c.GetAsync("api/MbMenu/GetMenus").Result;
+                Assert.Equal(System.Net.HttpStatusCode.Forbidden, plain.StatusCode);
+                Assert.Equal(-2403, (int)JObject.Parse(plain.Content.ReadAsStringAsync().Result)["ret"]);
+                var req = new HttpRequestMessage(HttpMethod.Get, "api/MbMenu/GetMenus");
+                req.Headers.Add("estoken", JwtHelper.CreateToken(new Models.JwtUser { jti = 1, ses = "no-such-session" }));
+                Assert.Equal(System.Net.HttpStatusCode.Forbidden, c.SendAsync(req).Result.StatusCode);
+            }
+        }
+
         /// <summary>The master-data bus's user sync (POST MDMUser): a user that left (DESC9 LOFF) is disabled in each application.</summary>
         [Fact]
         public void MdmUserSyncDisablesAUserThatLeft()
