@@ -39,7 +39,7 @@ namespace EsWeb.Tests
             Create(idbm, AppDb, "ESApp.ini");
             Exec(Dba("ESSystem"), string.Format("insert into ES_Application (Db, AppId, AppName, CreTime) values ('{0}', {1}, '{0}', localtimestamp)", AppDb, AppId));
             Exec(Dba(AppDb), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values (1, 'tests', 1, '"
-                + AppKey + "', '" + AppSecret + "', '', 'AddUser,UpdateUser,DeleteUser,DisableUser,EnableUser,GetToDoList,GetQryData,GetReportData,NewCase,DeleteCase')");
+                + AppKey + "', '" + AppSecret + "', '', 'AddUser,UpdateUser,DeleteUser,DisableUser,EnableUser,GetToDoList,GetQryData,GetReportData,NewCase,DeleteCase,AccountVerify')");
 
             string repo = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(repo, "Backend.sln"))) repo = Path.GetDirectoryName(repo);

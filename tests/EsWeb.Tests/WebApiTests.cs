@@ -106,6 +106,17 @@ namespace EsWeb.Tests
             Assert.Contains("CaseNew", (string)r["errmsg"]);
         }
 
+        /// <summary>AccountVerify checks a user's password: the right one gives the user's id, a wrong one an error.</summary>
+        [Fact]
+        public void AccountVerifyChecksThePassword()
+        {
+            ESUser u = m_site.NewUser(Unique("av"), "Pw-12345");
+            JObject ok = m_site.Call("AccountVerify", new { loginName = u.Login, pw = "Pw-12345" });
+            AssertOk(ok);
+            Assert.Equal(u.Id, (int)ok["userId"]);
+            Assert.NotEqual(0, (int)m_site.Call("AccountVerify", new { loginName = u.Login, pw = "wrong" })["errcode"]);
+        }
+
         /// <summary>DeleteCase looks the template's cases up by the condition; none matches, so nothing is deleted.</summary>
         [Fact]
         public void DeleteCaseFindsNoCaseForACondition()
