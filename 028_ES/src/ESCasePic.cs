@@ -354,11 +354,13 @@ public partial class ESCasePic : BOSet
             Directory.CreateDirectory(dir);
             foreach (var dt in files)
             {
+                ESRtTable rtt = rtts.Item(dt.Key);
                 foreach (var x in dt.Value)
                 {
                     cESParams ps = new cESParams();
                     ps.SetText(0, "No", "%" + x.no + "%");
-                    IESRecordset rs = m_oDba.ExecQuery("select RcId from " + dt.Key + " where " + x.rtfName + " like ?", ps);
+                    IESRecordset rs = m_oDba.ExecQuery("select " + SqlHelper.SysFldName(CESEnum_SysFld.sysRcId) + " from " + rtt.RealName
+                        + " where " + rtt.Fields.ItemById(x.rtfId).RealName + " like ?", ps);
                     if (rs == null) ThrowError(m_oDba.errDescription);
                     string rcId;
                     using (rs) rcId = rs.eof ? "" : rs.get_fieldsText(0);
