@@ -73,12 +73,17 @@ namespace EsWeb.Tests
             Assert.Null(m_site.Scalar("select UserId from ES_User where UserLogin = '" + login + "'"));
         }
 
+        /// <summary>The to-do list of a user (condition UserLoginName) holds the work item waiting for that user.</summary>
         [Fact]
-        public void GetToDoListListsTheWorkItems()
+        public void GetToDoListListsTheUsersWorkItems()
         {
-            JObject r = m_site.Call("GetToDoList", new { loginName = "admin" });
+            string wiId = Unique("WT").Substring(0, 10), desc = Unique("Check ");
+            Site.Exec(m_site.Dba(), "insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('" + wiId + "', 0, 1, 'Admin', localtimestamp, '" + desc + "')");
+            Site.Exec(m_site.Dba(), "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('" + wiId + "', 1, 0)");
+            string login = (string)m_site.Scalar("select UserLogin from ES_User where UserId = 1");
+            JObject r = m_site.Call("GetToDoList", new { cond = new[] { new { name = "UserLoginName", value = login } } });
             AssertOk(r);
-            Assert.NotNull(r["data"]);
+            Assert.Contains(desc, r["data"].ToString());
         }
 
         [Fact]
