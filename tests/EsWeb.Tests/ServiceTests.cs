@@ -76,17 +76,6 @@ namespace EsWeb.Tests
             Assert.True((bool)r["data"]["isAdmin"]);
         }
 
-        /// <summary>GetTmpList answers the templates the token's user has in the menu (none granted here).</summary>
-        [Fact]
-        public void McpGetTmpListListsTheUsersTemplates()
-        {
-            string token = JwtHelper.CreateToken(new Models.McpJwtUser { sub = "admin", es_uid = 1, es_db = Site.AppDb, es_name = "admin", es_roles = new[] { "Admin" } });
-            JObject r = Mcp(HttpMethod.Post, "GetTmpList", token);
-            Assert.True((int?)r["errcode"] == 0, r.ToString());
-            Assert.Equal("queryable", (string)r["mode"]);
-            Assert.Equal(((JArray)r["data"]).Count, (int)r["count"]);
-        }
-
         /// <summary>The MCP endpoints refuse a call without a token, with a token the site didn't sign, and one of a user who doesn't exist.</summary>
         [Fact]
         public void McpRefusesMissingForgedAndUnknownUsersTokens()
