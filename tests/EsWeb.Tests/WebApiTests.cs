@@ -1,4 +1,5 @@
 using System;
+using CLDBCommon;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -86,14 +87,19 @@ namespace EsWeb.Tests
             Assert.Contains(desc, r["data"].ToString());
         }
 
+        /// <summary>The report data of a template: its case (ES_RepCase, state 1) with the row of its data table.</summary>
         [Fact]
         public void GetReportDataGivesTheTemplatesRecords()
         {
-            string name = Unique("rep");
-            m_site.NewTemplate(name);
+            string name = Unique("rep"), rcId = Unique("RC").Substring(0, 10);
+            cTmp t = m_site.NewTemplate(name);
+            Site.Exec(m_site.Dba(), "insert into ES_RepCase (RcId, RtId, State) values ('" + rcId + "', '" + t.RtId + "', 1)");
+            Site.Exec(m_site.Dba(), "insert into " + name + "_t (" + ESCreateDB.SqlHelper.SysFldName(CESEnum_SysFld.sysRcId) + ", Item) values ('" + rcId + "', 'Bolts')");
             JObject r = m_site.Call("GetReportData", new { rtName = name, pageSize = 10, pageNo = 1 });
             AssertOk(r);
-            Assert.Equal(0, (int)r["total"]);
+            Assert.Equal(1, (int)r["total"]);
+            Assert.Equal(rcId, (string)r["records"][0]["rcId"]);
+            Assert.Contains("Bolts", r["records"].ToString());
         }
 
         /// <summary>

@@ -3402,9 +3402,10 @@ select a.*, j1.DtName, j1.FldName
 from ES_BITableField a
 left join ES_DataField j1 on j1.fldid = a.fldid
 ;
--- ES_v_BO: the code names no source for ClassName, FullName, Level, OrdNum, OrdPath, Path, RtId, IfCheckOut, TmpOrdNum, CheckoutByName; NULL here.
+-- ES_v_BO: a template's RtId is its ES_Tmp row's (cTmpRepo reads it here); the code names no source for ClassName, FullName,
+-- Level, OrdNum, OrdPath, Path, IfCheckOut, TmpOrdNum, CheckoutByName; NULL here.
 create or replace view ES_v_BO as
-select a.*, cast(null as varchar) as ClassName, cast(null as varchar) as FullName, cast(null as bigint) as Level, cast(null as bigint) as OrdNum, cast(null as varchar) as OrdPath, cast(null as varchar) as Path, cast(null as varchar) as RtId, cast(null as bigint) as IfCheckOut, cast(null as bigint) as TmpOrdNum, cast(null as varchar) as CheckoutByName
+select a.*, cast(null as varchar) as ClassName, cast(null as varchar) as FullName, cast(null as bigint) as Level, cast(null as bigint) as OrdNum, cast(null as varchar) as OrdPath, cast(null as varchar) as Path, (select t.RtId from ES_Tmp t where t.ObjId = a.ObjId) as RtId, cast(null as bigint) as IfCheckOut, cast(null as bigint) as TmpOrdNum, cast(null as varchar) as CheckoutByName
 from ES_BO a
 ;
 -- ES_v_CaxWriterList: the code names no source for Path; NULL here.
