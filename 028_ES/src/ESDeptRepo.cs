@@ -135,7 +135,10 @@ public class ESDeptRepo : BOSet
         return rows;
     }
 
-    /// <summary>Departments under superId (-1: all), limited to the comma list deptIds when it is given; null on an error.</summary>
+    /// <summary>
+    /// Departments under superId (-1: all), limited to the comma list deptIds when it is given, keyed by their number
+    /// (as the callers look "_root" up); null on an error.
+    /// </summary>
     public ESDepts GetList(int superId = -1, string deptIds = "")
     {
         ClearValues();

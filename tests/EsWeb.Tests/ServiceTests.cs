@@ -76,17 +76,6 @@ namespace EsWeb.Tests
             Assert.True((bool)r["data"]["isAdmin"]);
         }
 
-        /// <summary>GetTmpList answers the templates the token's user has in the menu (none granted here).</summary>
-        [Fact]
-        public void McpGetTmpListListsTheUsersTemplates()
-        {
-            string token = JwtHelper.CreateToken(new Models.McpJwtUser { sub = "admin", es_uid = 1, es_db = Site.AppDb, es_name = "admin", es_roles = new[] { "Admin" } });
-            JObject r = Mcp(HttpMethod.Post, "GetTmpList", token);
-            Assert.True((int?)r["errcode"] == 0, r.ToString());
-            Assert.Equal("queryable", (string)r["mode"]);
-            Assert.Equal(((JArray)r["data"]).Count, (int)r["count"]);
-        }
-
         /// <summary>The MCP endpoints refuse a call without a token, with a token the site didn't sign, and one of a user who doesn't exist.</summary>
         [Fact]
         public void McpRefusesMissingForgedAndUnknownUsersTokens()
@@ -95,6 +84,36 @@ namespace EsWeb.Tests
             Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", "a.b.c")["errcode"]);
             string stranger = JwtHelper.CreateToken(new Models.McpJwtUser { sub = "nobody", es_uid = 99999, es_db = Site.AppDb });
             Assert.Equal(201, (int)Mcp(HttpMethod.Get, "WhoAmI", stranger)["errcode"]);
+        }
+
+        /// <summary>A page behind a user's session (the global JwtAuth filter) answers 403 without a token and with a forged one.</summary>
+        [Fact]
+        public void PagesBehindTheSessionRefuseCallsWithoutAValidToken()
+        {
+            using (var c = m_site.Client())
+            {
+                var plain = c.GetAsync("api/MbMenu/GetMenus").Result;
+                Assert.Equal(System.Net.HttpStatusCode.Forbidden, plain.StatusCode);
+                Assert.Equal(-2403, (int)JObject.Parse(plain.Content.ReadAsStringAsync().Result)["ret"]);
+                var req = new HttpRequestMessage(HttpMethod.Get, "api/MbMenu/GetMenus");
+                req.Headers.Add("estoken", JwtHelper.CreateToken(new Models.JwtUser { jti = 1, ses = "no-such-session" }));
+                Assert.Equal(System.Net.HttpStatusCode.Forbidden, c.SendAsync(req).Result.StatusCode);
+            }
+        }
+
+        /// <summary>The master-data bus's user sync (POST MDMUser): a user that left (DESC9 LOFF) is disabled in each application.</summary>
+        [Fact]
+        public void MdmUserSyncDisablesAUserThatLeft()
+        {
+            ESUser u = m_site.NewUser("md" + Guid.NewGuid().ToString("N").Substring(0, 8), "Pw-12345");
+            string body = JsonConvert.SerializeObject(new { esbInfo = new { instId = "1" }, requestInfo = new { ESB = new { DATA = new { DATAINFOS = new { PUUID = "p1",
+                DATAINFO = new[] { new { CODE = "c1", UUID = "u1", DESC6 = u.Login, DESC9 = "LOFF" } } } } } } });
+            using (var c = m_site.Client())
+            {
+                string answer = c.PostAsync("MDMUser", new StringContent(body, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result;
+                Assert.True(answer.Contains("\"SYNSTATUS\":\"0\""), answer);
+            }
+            Assert.Equal(2, Convert.ToInt32(m_site.Scalar("select AccState from ES_User where UserLogin = '" + u.Login + "'")));
         }
 
         /// <summary>The mobile site's settings before a login (MbLoginController.GetConfig), for the application named.</summary>

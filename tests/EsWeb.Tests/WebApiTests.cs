@@ -1,4 +1,5 @@
 using System;
+using CLDBCommon;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -73,22 +74,32 @@ namespace EsWeb.Tests
             Assert.Null(m_site.Scalar("select UserId from ES_User where UserLogin = '" + login + "'"));
         }
 
+        /// <summary>The to-do list of a user (condition UserLoginName) holds the work item waiting for that user.</summary>
         [Fact]
-        public void GetToDoListListsTheWorkItems()
+        public void GetToDoListListsTheUsersWorkItems()
         {
-            JObject r = m_site.Call("GetToDoList", new { loginName = "admin" });
+            string wiId = Unique("WT").Substring(0, 10), desc = Unique("Check ");
+            Site.Exec(m_site.Dba(), "insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('" + wiId + "', 0, 1, 'Admin', localtimestamp, '" + desc + "')");
+            Site.Exec(m_site.Dba(), "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('" + wiId + "', 1, 0)");
+            string login = (string)m_site.Scalar("select UserLogin from ES_User where UserId = 1");
+            JObject r = m_site.Call("GetToDoList", new { cond = new[] { new { name = "UserLoginName", value = login } } });
             AssertOk(r);
-            Assert.NotNull(r["data"]);
+            Assert.Contains(desc, r["data"].ToString());
         }
 
+        /// <summary>The report data of a template: its case (ES_RepCase, state 1) with the row of its data table.</summary>
         [Fact]
         public void GetReportDataGivesTheTemplatesRecords()
         {
-            string name = Unique("rep");
-            m_site.NewTemplate(name);
+            string name = Unique("rep"), rcId = Unique("RC").Substring(0, 10);
+            cTmp t = m_site.NewTemplate(name);
+            Site.Exec(m_site.Dba(), "insert into ES_RepCase (RcId, RtId, State) values ('" + rcId + "', '" + t.RtId + "', 1)");
+            Site.Exec(m_site.Dba(), "insert into " + name + "_t (" + ESCreateDB.SqlHelper.SysFldName(CESEnum_SysFld.sysRcId) + ", Item) values ('" + rcId + "', 'Bolts')");
             JObject r = m_site.Call("GetReportData", new { rtName = name, pageSize = 10, pageNo = 1 });
             AssertOk(r);
-            Assert.Equal(0, (int)r["total"]);
+            Assert.Equal(1, (int)r["total"]);
+            Assert.Equal(rcId, (string)r["records"][0]["rcId"]);
+            Assert.Contains("Bolts", r["records"].ToString());
         }
 
         /// <summary>
@@ -104,6 +115,17 @@ namespace EsWeb.Tests
             JObject r = m_site.Call("NewCase", new { rtName = name, filler = filler.Name, records = new[] { new { dts = new[] { new { dtName = name + "_t", datas = new[] { new { flds = new[] { new { fldName = "Item", value = "x" } } } } } } } } });
             Assert.NotEqual(0, (int)r["errcode"]);
             Assert.Contains("CaseNew", (string)r["errmsg"]);
+        }
+
+        /// <summary>AccountVerify checks a user's password: the right one gives the user's id, a wrong one an error.</summary>
+        [Fact]
+        public void AccountVerifyChecksThePassword()
+        {
+            ESUser u = m_site.NewUser(Unique("av"), "Pw-12345");
+            JObject ok = m_site.Call("AccountVerify", new { loginName = u.Login, pw = "Pw-12345" });
+            AssertOk(ok);
+            Assert.Equal(u.Id, (int)ok["userId"]);
+            Assert.NotEqual(0, (int)m_site.Call("AccountVerify", new { loginName = u.Login, pw = "wrong" })["errcode"]);
         }
 
         /// <summary>DeleteCase looks the template's cases up by the condition; none matches, so nothing is deleted.</summary>
