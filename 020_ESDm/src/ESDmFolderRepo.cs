@@ -255,6 +255,18 @@ public class ESDmFolderRepo: BOSet
 
 	} // END of GetAll()
 
+	/// <summary>The number of folders.</summary>
+	public int GetFolderCnt()
+	{
+		this.ClearErr();
+		this.ClearValuesAndFilter();
+		if (!this.MainTable.GetList(false, "FOLDER_ID", ""))
+		{
+			return 0;
+		}
+		return this.MainTable.RecordNum;
+	}
+
 
 	/// <summary>
 	/// 获取文件夹具有继承权限的权限表
@@ -343,6 +355,18 @@ public class ESDmFolderRepo: BOSet
 		}
 	} // END of GetUseAuth
 
+	/// <summary>The login user's rights on every folder, or on the folder whose PATH_ID is pathId and those below it.</summary>
+	public bool GetUseAuth(ref ESDmFolders folders, string pathId)
+	{
+		this.ClearErr();
+		if (!m_auth.GetFolderAuth(ref folders, pathId))
+		{
+			this.SetErr(m_auth.ErrInfo);
+			return false;
+		}
+		return true;
+	}
+
 	/// <summary>
 	/// 获取具有权限的文件夹列表
 	/// </summary>
@@ -352,6 +376,13 @@ public class ESDmFolderRepo: BOSet
 	/// <param name="parentPath">上级路径</param>
 	/// <returns>文件夹列表</returns>
 	public ESDmFolders GetAllWithAuth(int userId, bool onlyGetCanCreate = false, bool onlyGetOneLevel = false, string parentPath = "")
+	{
+		string parentPathAll = "";
+		return GetAllWithAuth(userId, ref parentPathAll, onlyGetCanCreate, onlyGetOneLevel, parentPath);
+	}
+
+	/// <summary>As above; parentPathAll is every folder's parent PATH_ID, one after the other.</summary>
+	public ESDmFolders GetAllWithAuth(int userId, ref string parentPathAll, bool onlyGetCanCreate = false, bool onlyGetOneLevel = false, string parentPath = "")
 	{ // BEGIN of GetAllWithAuth
 		try
 		{
@@ -359,6 +390,7 @@ public class ESDmFolderRepo: BOSet
 			this.ClearValuesAndFilter();
 
 			ESDmFolders bos = new ESDmFolders();
+			parentPathAll = "";
 
 			string sql;
 
@@ -411,6 +443,9 @@ public class ESDmFolderRepo: BOSet
 					item.UseAuth.u = rds.get_fieldsInt("u", 0) == 1;
 					item.UseAuth.d = rds.get_fieldsInt("d", 0) == 1;
 					item.UseAuth.m = rds.get_fieldsInt("m", 0) == 1;
+					item.UseAuth.saveAs = rds.get_fieldsInt("SaveAs", 0) == 1;
+					item.UseAuth.onlineR = rds.get_fieldsInt("OnlineR", 0) == 1;
+					parentPathAll += item.ParentPathId;
 
 					// Entries are keyed by the folder ID as a string.
 					bos.Add(item.FolderId.ToString(), item, item.FolderId);

@@ -25,6 +25,9 @@ public enum CESENUM_DMLOG_OBJTYPE : int {
     kObjIsFolder = 2,
     kObjIsDoc = 3,
     kObjIsBaseLine = 4,
+    ESc_DMLOG_PS_DEL = kObjIsRepository,
+    ESc_DMLOG_PS_STATE = kObjIsFolder,
+    ESc_DMLOG_PS_KEY = kObjIsDoc,
 }
 public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpUnknow = 0,
@@ -133,6 +136,7 @@ public enum CESEnum_BaseType : int {
     DT8 = esBaseTypeDate,
     ESDT_Link = esBaseTypeLink,
     ESDT_Picture = esBaseTypePic,
+    ESC_BASE_DATETIME = esBaseTypeDate,
     ESDate = esBaseTypeDate,
     ESP_FILE = esBaseTypeLink,
     ESP_PICTURE = esBaseTypePic,

@@ -1022,13 +1022,13 @@ using System.IO;
         /// <param name="docId"></param>
         /// <param name="getDocLocalInfo"></param>
         /// <returns></returns>
-        public ESDmDocs GetAllBeDepended(int docId, bool getDocLocalInfo = false)
+        public ESDmDocs GetAllBeDepended(int docId, bool getDocLocalInfo = false, string pathId = "")
         {
             try
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetDependDocs, docId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetDependDocs, docId, getDocLocalInfo, pathId);
             }
             catch (Exception e)
             {
@@ -1043,13 +1043,13 @@ using System.IO;
         /// <param name="rcId"></param>
         /// <param name="getDocLocalInfo"></param>
         /// <returns></returns>
-        public ESDmDocs GetAllLinkToRc(string rcId, bool getDocLocalInfo = false)
+        public ESDmDocs GetAllLinkToRc(string rcId, bool getDocLocalInfo = false, string pathId = "")
         {
             try
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterRcIdBeLinked, rcId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterRcIdBeLinked, rcId, getDocLocalInfo, pathId);
             }
             catch (Exception e)
             {
@@ -1064,13 +1064,13 @@ using System.IO;
         /// <param name="docId"></param>
         /// <param name="getDocLocalInfo"></param>
         /// <returns></returns>
-        public ESDmDocs GetAllBeLinked(int docId, bool getDocLocalInfo = false)
+        public ESDmDocs GetAllBeLinked(int docId, bool getDocLocalInfo = false, string pathId = "")
         {
             try
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetLinkDocs, docId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetLinkDocs, docId, getDocLocalInfo, pathId);
             }
             catch (Exception e)
             {
@@ -1108,7 +1108,7 @@ using System.IO;
         /// <returns></returns>
         public ESDmDocs GetAllInFolderIncludeSubDir(int folderId, int userId, string dataFilter, ref int rowCount
           , int pageSize = 0, int pageIndex = 1, string orderBy = "", int sortMode = 0
-          , bool getDocLocalInfo = true, bool includeSubDir = true, string keyword = "")
+          , bool getDocLocalInfo = true, bool includeSubDir = true, string keyword = "", bool withOnlineR = false)
         {
             string tmpTable = "";
             try
@@ -1155,13 +1155,13 @@ using System.IO;
                         // keeping only rows for this user with R > 0.
                         sql2 = string.Format("insert into {0} select c.FOLDER_ID as C from ES_DMFOLDER b, ES_V_DMFOLDER_WITHAUTH c where c.PATH_ID like b.PATH_ID + '%'"
                           + " and b.FOLDER_ID = " + folderId + " and c.USER_ID = ? "
-                          + " and  c.R > 0", tmpTable);
+                          + " and  (c.R > 0" + (withOnlineR ? " or c.ONLINER > 0)" : ")"), tmpTable);
                     }
                     else
                     {
                         sql2 = string.Format("insert into {0} select c.FOLDER_ID as C from ES_DMFOLDER b, ES_V_DMFOLDER_WITHAUTH c where c.PATH_ID like CONCAT(b.PATH_ID, '%')"
                           + " and b.FOLDER_ID = " + folderId + " and c.USER_ID = ? "
-                          + " and  c.R > 0", tmpTable);
+                          + " and  (c.R > 0" + (withOnlineR ? " or c.ONLINER > 0)" : ")"), tmpTable);
                     }
                     m_oDba.ExecSql(ref sql2, ppr);
                     ppr.Clear();
@@ -1449,13 +1449,54 @@ using System.IO;
         /// <param name="docId"></param>
         /// <param name="getDocLocalInfo"></param>
         /// <returns></returns>
-        public ESDmDocs GetAllDepend(int docId, bool getDocLocalInfo = false)
+        public ESDmDocs GetAllDepend(int docId, bool getDocLocalInfo = false, string pathId = "")
         {
             try
             {
                 base.ClearErr();
                 base.ClearValuesAndFilter();
-                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetBeDependDocs, docId, getDocLocalInfo);
+                return GetAllBe_(CESENUM_DMDOCS_FILTER.kFilterDocIdGetBeDependDocs, docId, getDocLocalInfo, pathId);
+            }
+            catch (Exception e)
+            {
+                this.SetErr(e);
+                return null;
+            }
+        }
+
+        /// <summary>
+        /// The folders that hold the documents related to a case (sType "rc", id its RC_ID) or to a document (its
+        /// links and dependencies), each folder once.
+        /// </summary>
+        public ESDmFolders GetRelaDocFolders(string sType, string id)
+        {
+            try
+            {
+                var lists = new List<ESDmDocs>();
+                if (sType == "rc")
+                {
+                    lists.Add(GetAllLinkToRc(id));
+                }
+                else
+                {
+                    int docId = int.Parse(id);
+                    lists.Add(GetAllBeLinked(docId));
+                    lists.Add(GetAllBeDepended(docId));
+                    lists.Add(GetAllDepend(docId));
+                }
+                var folders = new ESDmFolders();
+                foreach (var docs in lists)
+                {
+                    if (docs == null)
+                        return null;
+                    foreach (var doc in docs)
+                    {
+                        if (!folders.ContainsId(doc.FolderId))
+                            folders.Add(doc.FolderId.ToString(), new ESDmFolder { FolderId = doc.FolderId, FolderName = doc.FolderName
+                                , PathId = doc.PathId, PathName = doc.PathName, RepositoryId = doc.RepositoryId }, doc.FolderId);
+                    }
+                }
+                return folders;
             }
             catch (Exception e)
             {
@@ -1471,7 +1512,7 @@ using System.IO;
         /// <param name="obj"></param>
         /// <param name="getDocLocalInfo"></param>
         /// <returns></returns>
-        internal ESDmDocs GetAllBe_(CESENUM_DMDOCS_FILTER ft, object obj, bool getDocLocalInfo = false)
+        internal ESDmDocs GetAllBe_(CESENUM_DMDOCS_FILTER ft, object obj, bool getDocLocalInfo = false, string pathId = "")
         {
             try
             {
@@ -1556,6 +1597,12 @@ using System.IO;
                           + " and 1 = DEPENDON)";
                         ppr.SetInt(0, "DOC_ID", obj == null ? 0 : int.Parse(obj.ToString()));
                         break;
+                }
+                // pathId keeps only the documents in that folder and the folders below it.
+                if (!string.IsNullOrEmpty(pathId) && !string.IsNullOrEmpty(sqlFilter))
+                {
+                    sqlFilter = "(" + sqlFilter + ") and PATH_ID like ?";
+                    ppr.SetText(ppr.count, "PATH_PREFIX", pathId + "%", false, false);
                 }
                 string orderString = getColOrderStr();
 

@@ -12,6 +12,8 @@ using CLDBCommon;
         public bool u;
         public bool d;
         public bool m;
+        public bool saveAs;
+        public bool onlineR;
 
         public ESDmFolderUseAuth()
         {
@@ -25,6 +27,14 @@ using CLDBCommon;
             this.u = x_u;
             this.d = x_d;
             this.m = x_m;
+        }
+
+        /// <summary>Read, create, update, delete, manage, save as (download a copy), read online.</summary>
+        public ESDmFolderUseAuth(bool x_r, bool x_c, bool x_u, bool x_d, bool x_m, bool x_saveAs, bool x_onlineR)
+            : this(x_r, x_c, x_u, x_d, x_m)
+        {
+            this.saveAs = x_saveAs;
+            this.onlineR = x_onlineR;
         }
 
 
@@ -50,6 +60,8 @@ using CLDBCommon;
         public bool C;
         public bool U;
         public bool D;
+        public bool SaveAs;
+        public bool OnlineR;
 
         public string RoleName; //获取角色描述字段
         public string UserName; //获取用户描述字段
@@ -140,6 +152,8 @@ using CLDBCommon;
             this.AddFldInMain("C", ESDataTypes.ftInt, "", "", 0, false);
             this.AddFldInMain("U", ESDataTypes.ftInt, "", "", 0, false);
             this.AddFldInMain("D", ESDataTypes.ftInt, "", "", 0, false);
+            this.AddFldInMain("SaveAs", ESDataTypes.ftInt, "", "", 0, false);
+            this.AddFldInMain("OnlineR", ESDataTypes.ftInt, "", "", 0, false);
             this.AddFldInMain("ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, true);
             this.AddFldInMain("USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, true);
 
@@ -166,6 +180,8 @@ using CLDBCommon;
             this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "C", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "U", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "D", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "SaveAs", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "OnlineR", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMMANAGE_FOLDER_RW", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
 
@@ -183,6 +199,8 @@ using CLDBCommon;
             this.AddFldInSub("ES_V_DMAUTH_ALL", "C", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMAUTH_ALL", "U", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMAUTH_ALL", "D", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "SaveAs", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
+            this.AddFldInSub("ES_V_DMAUTH_ALL", "OnlineR", ESDataTypes.ftInt, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMAUTH_ALL", "ROLE_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
             this.AddFldInSub("ES_V_DMAUTH_ALL", "USER_NAME", ESDataTypes.ftString, "", "", 0, false, CESEnum_SysId.none, false, "", true);
         }
@@ -219,6 +237,8 @@ using CLDBCommon;
             this.MainTable.SetFldValue("C", auth.C, recIndex);
             this.MainTable.SetFldValue("U", auth.U, recIndex);
             this.MainTable.SetFldValue("D", auth.D, recIndex);
+            this.MainTable.SetFldValue("SaveAs", auth.SaveAs, recIndex);
+            this.MainTable.SetFldValue("OnlineR", auth.OnlineR, recIndex);
         }
 
         private void SetWithUser(int dmId, int userId, int recIndex = 0)
@@ -252,6 +272,8 @@ using CLDBCommon;
             auth.C = (rec.GetFldValue<int>("C", recIndex) == 1);
             auth.U = (rec.GetFldValue<int>("U", recIndex) == 1);
             auth.D = (rec.GetFldValue<int>("D", recIndex) == 1);
+            auth.SaveAs = (rec.GetFldValue<int>("SaveAs", recIndex) == 1);
+            auth.OnlineR = (rec.GetFldValue<int>("OnlineR", recIndex) == 1);
 
             auth.RoleName = rec.GetFldValue<string>("ROLE_NAME", recIndex);
             auth.UserName = rec.GetFldValue<string>("USER_NAME", recIndex);
@@ -596,13 +618,13 @@ using CLDBCommon;
 
                 // The result starts as all false, so a user with no row in the view gets no rights
                 // and the call still returns true.
-                auth = new ESDmFolderUseAuth(false, false, false, false, false);
+                auth = new ESDmFolderUseAuth(false, false, false, false, false, false, false);
 
                 CLDBCommon.cESParams para = new CLDBCommon.cESParams();
                 para.SetInt(0, "USER_ID", this.st.loginInfo.userId);
                 para.SetInt(1, "FOLDER_ID", folderId);
                 // The view is filtered by the login user and folder; only the first row is read.
-                CLDBCommon.IESRecordset rs = this.dba.SelectTable("ES_V_DMFOLDER_WITHAUTH", "r,c,u,d,m", para);
+                CLDBCommon.IESRecordset rs = this.dba.SelectTable("ES_V_DMFOLDER_WITHAUTH", "r,c,u,d,m,SaveAs,OnlineR", para);
                 using (rs)
                 {
                     if (!rs.eof)
@@ -612,6 +634,49 @@ using CLDBCommon;
                         auth.u = (rs.get_fieldsInt("u", 0) == 1);
                         auth.d = (rs.get_fieldsInt("d", 0) == 1);
                         auth.m = (rs.get_fieldsInt("m", 0) == 1);
+                        auth.saveAs = (rs.get_fieldsInt("SaveAs", 0) == 1);
+                        auth.onlineR = (rs.get_fieldsInt("OnlineR", 0) == 1);
+                    }
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                this.SetErr(ex);
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// The login user's rights on every folder, or on the folder whose PATH_ID is pathId and those below it.
+        /// </summary>
+        public bool GetFolderAuth(ref ESDmFolders folders, string pathId)
+        {
+            try
+            {
+                this.ClearErr();
+                this.ClearValuesAndFilter();
+                folders = new ESDmFolders();
+                CLDBCommon.cESParams para = new CLDBCommon.cESParams();
+                para.SetInt(0, "USER_ID", this.st.loginInfo.userId);
+                string sql = "select FOLDER_ID,PATH_ID,r,c,u,d,m,SaveAs,OnlineR from ES_V_DMFOLDER_WITHAUTH where USER_ID = ?";
+                if (!string.IsNullOrEmpty(pathId))
+                {
+                    sql += " and PATH_ID like ?";
+                    para.SetText(1, "PATH_ID", pathId + "%", false, false);
+                }
+                using (CLDBCommon.IESRecordset rs = this.dba.ExecQuery(sql, para))
+                {
+                    while (!rs.eof)
+                    {
+                        ESDmFolder folder = new ESDmFolder();
+                        folder.FolderId = rs.get_fieldsInt("FOLDER_ID", 0);
+                        folder.PathId = rs.get_fieldsText("PATH_ID", "");
+                        folder.UseAuth = new ESDmFolderUseAuth(rs.get_fieldsInt("r", 0) == 1, rs.get_fieldsInt("c", 0) == 1,
+                            rs.get_fieldsInt("u", 0) == 1, rs.get_fieldsInt("d", 0) == 1, rs.get_fieldsInt("m", 0) == 1,
+                            rs.get_fieldsInt("SaveAs", 0) == 1, rs.get_fieldsInt("OnlineR", 0) == 1);
+                        folders.Add(folder.FolderId.ToString(), folder, folder.FolderId);
+                        rs.MoveNext();
                     }
                 }
                 return true;

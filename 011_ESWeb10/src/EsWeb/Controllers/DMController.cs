@@ -1,3 +1,4 @@
+extern alias vb;
 using EsWeb.Models;
 using EsWeb.Utility;
 using ICSharpCode.SharpZipLib.Zip;
@@ -15,6 +16,7 @@ using System.Threading;
 using System.Web;
 using System.Web.Mvc;
 using System.Xml;
+using NfsWrapper = vb::ESDm.NfsWrapper;
 
 namespace EsWeb.Controllers
 {
@@ -1786,7 +1788,7 @@ namespace EsWeb.Controllers
             getData.Connect(st, "", "");
             var rs = getData.GetData(thisTable.RtId, tabs, thisTable.Name, ref recordNum, ref hiddenCols
                 , thisConn.m_oUserOption, pageSize, pageId, thisConn.m_stateForEsCore3.loginInfo.userId, "", dynamicFilter, showField, kw,
-                sortDescr, (CLDBCommon.CESEnum_OrdType)orderType);
+                sortDescr, (CESEnum_OrdType)orderType);
             if (rs == null)
             {
                 EchoError(getData);
@@ -2597,7 +2599,7 @@ namespace EsWeb.Controllers
         [HttpGet]
         public ApiResult GetBaselines(int repId)
         {
-            var repo = new ESDmBaseLineRepo(st.dbmsType);
+            var repo = new ESDmBaseLineRepo();
             
             repo.Connect(st);
             
@@ -2704,10 +2706,10 @@ namespace EsWeb.Controllers
                     string tmpFn = Pubfunc.RealFileName(item.CaxDocType, tmpPath, item.FilenameUser);
                     string path = Extensions.PathCombine(rep.Phypath, item.RelativePhyPath.Split('\\'));
                     string saveFile = tmpPath + Path.DirectorySeparatorChar + item.PathName;
-                    if (!nfs.DownFile(rep.Server, rep.Port, rep.WinUser, rep.WinUserPwd
+                    if (!nfs.DownFile(rep.Server, (short)rep.Port, rep.WinUser, rep.WinUserPwd
                            , path, saveFile, tmpFn))
                     {
-                        EchoError(nfs);
+                        EchoError(nfs.errNumber, nfs.errDescription);
                     }
                     proc(90 * total / VItems.Count);
 
@@ -2746,7 +2748,7 @@ namespace EsWeb.Controllers
             if (!string.IsNullOrEmpty(tk))
             {
                 var cache = Cache.Get<Models.CacheFile>(tk);
-                if (cache != null && string.IsNullOrEmpty(cache.Err))
+                if (cache != null && string.IsNullOrEmpty(cache.Error))
                     return Api(Util.FileResult(Cache, tk));
             }
 
@@ -2783,7 +2785,7 @@ namespace EsWeb.Controllers
             if (!string.IsNullOrEmpty(tk))
             {
                 var cache = Cache.Get<Models.CacheFile>(tk);
-                if (cache != null && string.IsNullOrEmpty(cache.Err))
+                if (cache != null && string.IsNullOrEmpty(cache.Error))
                     return Api(Util.FileResult(Cache, tk));
             }
 

@@ -120,7 +120,7 @@ namespace EsWeb.Controllers
                     }
                 }
                 fileName = doc.LocalPath;
-                bool isImg = fileName.FileIsImage();
+                bool isImg = Pubfunc.FileIsImage(fileName);
                 #endregion
 
                 #region 2）上传文件到钉钉

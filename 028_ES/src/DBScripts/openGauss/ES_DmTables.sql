@@ -44,6 +44,8 @@ create table if not exists ES_DMAUTH (
     C int,
     U int,
     D int,
+    SaveAs int,
+    OnlineR int,
     primary key (AUTH_ID)
 )
 ;
@@ -237,7 +239,7 @@ left join ES_Role ro on ro.RoleId = a.ROLE_ID
 -- The rights that apply to each folder: its own, and while it inherits (INHERIT_SUPER 1) those of the folders above it.
 create or replace view ES_V_DMAUTH_ALL as
 select a.AUTH_ID, f.FOLDER_ID, a.USER_OR_ROLE, a.USER_ID, a.ROLE_ID, a.DEPT_SCOPE, a.DEPT_IDS, a.R, a.W, a.C, a.U, a.D,
-    a.USER_NAME, a.ROLE_NAME
+    a.SaveAs, a.OnlineR, a.USER_NAME, a.ROLE_NAME
 from ES_DMFOLDER f
 join ES_V_DMAUTH a on a.FOLDER_ID = f.FOLDER_ID or (f.INHERIT_SUPER = 1 and f.PATH_ID like '%.' || a.FOLDER_ID || '.%')
 ;
@@ -249,23 +251,23 @@ left join ES_User u on u.UserId = m.USER_ID
 -- The managers of a folder's repository, as rights (R, W; C, U, D) on the folder.
 create or replace view ES_V_DMMANAGE_FOLDER_RW as
 select 0 as AUTH_ID, f.FOLDER_ID, 1 as USER_OR_ROLE, m.USER_ID, 0 as ROLE_ID, 0 as DEPT_SCOPE, '' as DEPT_IDS, 1 as R, 1 as W,
-    m.USER_NAME, '' as ROLE_NAME, 1 as C, 1 as U, 1 as D
+    m.USER_NAME, '' as ROLE_NAME, 1 as C, 1 as U, 1 as D, 1 as SaveAs, 1 as OnlineR
 from ES_V_DMFOLDER f
 join ES_V_DMMANAGE m on m.REPOSITORY_ID = f.REPOSITORY_ID
 ;
--- What each user may do in each folder: read (R), write (W; create C, update U, delete D) and manage (M, the
--- repository's managers), from the
+-- What each user may do in each folder: read (R), write (W; create C, update U, delete D), manage (M, the
+-- repository's managers), save a copy (SaveAs) and read online (OnlineR), from the
 -- rights given to the user or to one of the user's roles.
 create or replace view ES_V_DMFOLDER_WITHAUTH as
 select f.FOLDER_ID, f.PATH_ID, f.REPOSITORY_ID, x.USER_ID, max(x.R) as R, max(x.W) as W, max(x.M) as M,
-    max(x.C) as C, max(x.U) as U, max(x.D) as D
+    max(x.C) as C, max(x.U) as U, max(x.D) as D, max(x.SaveAs) as SaveAs, max(x.OnlineR) as OnlineR
 from ES_V_DMFOLDER f
 join (
-    select a.FOLDER_ID, a.USER_ID, a.R, a.W, 0 as M, a.C, a.U, a.D from ES_V_DMAUTH_ALL a where a.USER_OR_ROLE = 1
+    select a.FOLDER_ID, a.USER_ID, a.R, a.W, 0 as M, a.C, a.U, a.D, a.SaveAs, a.OnlineR from ES_V_DMAUTH_ALL a where a.USER_OR_ROLE = 1
     union all
-    select a.FOLDER_ID, ur.UserId, a.R, a.W, 0, a.C, a.U, a.D from ES_V_DMAUTH_ALL a join ES_UserRole ur on ur.RoleId = a.ROLE_ID where a.USER_OR_ROLE = 0
+    select a.FOLDER_ID, ur.UserId, a.R, a.W, 0, a.C, a.U, a.D, a.SaveAs, a.OnlineR from ES_V_DMAUTH_ALL a join ES_UserRole ur on ur.RoleId = a.ROLE_ID where a.USER_OR_ROLE = 0
     union all
-    select f2.FOLDER_ID, m.USER_ID, 1, 1, 1, 1, 1, 1 from ES_V_DMFOLDER f2 join ES_DMMANAGE m on m.REPOSITORY_ID = f2.REPOSITORY_ID
+    select f2.FOLDER_ID, m.USER_ID, 1, 1, 1, 1, 1, 1, 1, 1 from ES_V_DMFOLDER f2 join ES_DMMANAGE m on m.REPOSITORY_ID = f2.REPOSITORY_ID
 ) x on x.FOLDER_ID = f.FOLDER_ID
 group by f.FOLDER_ID, f.PATH_ID, f.REPOSITORY_ID, x.USER_ID
 ;
@@ -302,14 +304,15 @@ end
 $$ language plpgsql
 ;
 -- ES_p_GetDmFolderWithUserAuth userId, onlyCanCreate, onlyOneLevel, parentPath: the folders the user may read, with his
--- rights (r, c, u, d, m); on request only those he may create in, or only the level below the folder whose PATH_ID is
+-- rights (r, c, u, d, m, SaveAs, OnlineR); on request only those he may create in, or only the level below the folder whose PATH_ID is
 -- parentPath ('' the repositories' own folders).
 create or replace function ES_p_GetDmFolderWithUserAuth(p_userId int, p_onlyCanCreate int, p_onlyOneLevel int, p_parentPath varchar)
 returns table (FOLDER_ID int, FOLDER_NAME varchar, PARENT_FOLDER_ID int, PATH_ID varchar, PATH_NAME varchar, FOLDER_LEVEL int,
     INHERIT_SUPER int, PARENT_FOLDER_NAME varchar, PARENT_PATH_ID varchar, PARENT_PATH_NAME varchar, REPOSITORY_ID int,
-    REPOSITORY_NAME varchar, R int, C int, U int, D int, M int) as $$
+    REPOSITORY_NAME varchar, R int, C int, U int, D int, M int, SaveAs int, OnlineR int) as $$
     select f.FOLDER_ID, f.FOLDER_NAME, f.PARENT_FOLDER_ID, f.PATH_ID, f.PATH_NAME, f.FOLDER_LEVEL, f.INHERIT_SUPER,
-        f.PARENT_FOLDER_NAME, f.PARENT_PATH_ID, f.PARENT_PATH_NAME, f.REPOSITORY_ID, f.REPOSITORY_NAME, a.R, a.C, a.U, a.D, a.M
+        f.PARENT_FOLDER_NAME, f.PARENT_PATH_ID, f.PARENT_PATH_NAME, f.REPOSITORY_ID, f.REPOSITORY_NAME, a.R, a.C, a.U, a.D, a.M,
+        a.SaveAs, a.OnlineR
     from ES_V_DMFOLDER f join ES_V_DMFOLDER_WITHAUTH a on a.FOLDER_ID = f.FOLDER_ID and a.USER_ID = p_userId
     where a.R = 1 and (p_onlyCanCreate = 0 or a.C = 1) and f.PATH_ID like coalesce(p_parentPath, '') || '%'
         and (p_onlyOneLevel = 0 or coalesce(f.PARENT_PATH_ID, '') = coalesce(p_parentPath, ''))
