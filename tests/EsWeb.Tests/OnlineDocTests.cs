@@ -7,7 +7,8 @@ namespace EsWeb.Tests
 {
     /// <summary>
     /// The online-document entry (OnlineDocController.OnlineRead, OnlineDoc/{action}) that ESDmOnlineRepo.CallOnlineDoc
-    /// calls with a signed request: no session, only a fresh signature opens it.
+    /// calls with a signed request: no session, only a fresh signature opens it; the document pages (DMController)
+    /// only behind a login.
     /// </summary>
     [Collection("site")]
     public class OnlineDocTests
@@ -26,6 +27,16 @@ namespace EsWeb.Tests
                 var msg = new HttpRequestMessage(HttpMethod.Post, "OnlineDoc/OnlineRead");
                 msg.Headers.Add("Sign", req.ToSM4().Replace("\r", "").Replace("\n", ""));
                 return JObject.Parse(c.SendAsync(msg).Result.Content.ReadAsStringAsync().Result);
+            }
+        }
+
+        [Fact]
+        public void DocumentPagesAskForALogin()
+        {
+            using (var c = m_site.Client())
+            {
+                string body = c.GetAsync("api/DM/GetFolders").Result.Content.ReadAsStringAsync().Result;
+                Assert.Equal(-2403, (int)JObject.Parse(body)["ret"]);
             }
         }
 
