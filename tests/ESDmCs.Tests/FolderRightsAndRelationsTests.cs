@@ -6,7 +6,8 @@ using Xunit;
 namespace ESDmCs.Tests
 {
     /// <summary>What the site's document pages (DMController) ask of the folder and document repositories: the rights to
-    /// save a copy and to read online, a subtree's rights at once, and the folders of a document's related documents.</summary>
+    /// save a copy and to read online (which lists a folder's documents where an online platform is on), a subtree's
+    /// rights at once, and the folders of a document's related documents.</summary>
     [Collection("ES database")]
     public class FolderRightsAndRelationsTests
     {
@@ -42,6 +43,14 @@ namespace ESDmCs.Tests
             Assert.True(subtree.ItemById(docs.FolderId).UseAuth.onlineR);
             Assert.False(subtree.ContainsId(repo.FolderId));
             Assert.True(folders.GetFolderCnt() >= 2);
+
+            // An online reader lists the folder's documents only where an online platform is enabled.
+            ESDmDoc doc = DocumentTests.NewDoc(new ESDmDocRepo(st), repo, docs.FolderId, DocumentTests.Work(db, "ESDmCs.Tests.onr"), "r.txt", "r");
+            ESDmDocRepo readerDocs = new ESDmDocRepo(db.As(reader));
+            int n = 0;
+            Assert.Empty(readerDocs.GetAllInFolderIncludeSubDir(docs.FolderId, reader.Id, "", ref n, getDocLocalInfo: false));
+            Assert.Equal(doc.DocId, Assert.Single(readerDocs.GetAllInFolderIncludeSubDir(docs.FolderId, reader.Id, "", ref n,
+                getDocLocalInfo: false, withOnlineR: true)).DocId);
         }
 
         [Fact]

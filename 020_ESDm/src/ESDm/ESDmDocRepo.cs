@@ -1152,7 +1152,7 @@ using System.IO;
                     if (this.m_oDba.DBMSType == DBMSTypes.MSSql)
                     {
                         // The prefix match on PATH_ID selects the folder and all folders below it,
-                        // keeping only rows for this user with R > 0.
+                        // keeping only rows for this user with R > 0 (or, withOnlineR, ONLINER > 0).
                         sql2 = string.Format("insert into {0} select c.FOLDER_ID as C from ES_DMFOLDER b, ES_V_DMFOLDER_WITHAUTH c where c.PATH_ID like b.PATH_ID + '%'"
                           + " and b.FOLDER_ID = " + folderId + " and c.USER_ID = ? "
                           + " and  (c.R > 0" + (withOnlineR ? " or c.ONLINER > 0)" : ")"), tmpTable);
