@@ -81,6 +81,9 @@ public enum CESEnum_AutoTaskType : int {
     RepairData = 13,
     BackupLog = 14,
     SysLog = 1,
+    // ESSvr3's spellings.
+    EX = BackupDB, BK = AutoFill, RT = DelData, ER = Qry, AC = Ldap, GC = LdapNotUpdateDept, TMPSMARTREMIND = TmpRmd,
+    RS = Resave, IDT = InitData, RDT = RepairData, LOGBK = BackupLog,
 }
 public enum CESEnum_BGImgLayout : int {
     Tile = 1,
@@ -377,6 +380,7 @@ public enum CESEnum_ErrType : int {
     CES = ESWebCore, eAPP = ESWebCore, CESBrain = ESWebCore, stage = UserError, other = Customed, sort = Customed,
     Message = Customed, NORMAL = Customed, General = Customed, Custom = Customed, Common = Customed, NoError = Customed,
     ERRTYPE_NOT_SET = Undefined,
+    AG = Customed, UNKNOWN = Undefined, // ESSvr3's spellings.
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.
@@ -629,6 +633,7 @@ public enum CESEnum_LogType : int {
     Login = UserOperation,
     Operation = UserOperation,
     insertRecord = UserOperation, // MiviBex.Web's spelling
+    RZ = AutoTask, // ESSvr3's spelling
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
@@ -1029,6 +1034,7 @@ public enum CESEnum_SysId : int {
     SysIdPicNo = 33,
     SysIdLinkNo = 34,
     SysIdSchNo = 35,
+    CG = SysIdSchNo, // ESSvr3's spelling
     SysIdTmpClass = 36,
     SysIdNotice = 37,
     SysIdImId = 38,
@@ -1111,6 +1117,9 @@ public enum CESEnum_SysOpInterval : int {
     DataMaxQueryRows = 7,
     DataQueryDays = 8,
     LogDays = 9,
+    // ESSvr3's spellings.
+    esoii_EvClrOutSession = eSysOpDelSession, esoii_EvSetLockTime = eSysOpSetLock, esoii_EvAutoSqlCmd = eSysOpAutoSubmit,
+    esoii_MakeReminderMail = eSysOpSendMail, esoii_MakeNoticeState = eSysOpMakeNotice,
 }
 /// <summary>
 /// unknown is 0, so a style that was never set is not mistaken for a real layout.

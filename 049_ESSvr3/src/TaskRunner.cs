@@ -61,7 +61,7 @@ class TaskRunner: BaseDBOperator {
                 // The row is marked State 2 and committed before the task runs. If the process
                 // dies mid-task, the row is no longer State 0 and won't be picked up again.
                 valueParams.SetInt(0, "State", 2, false, null);
-                valueParams.SetText(1, "Msg", MessageCatalog.dd(54618, ""), false, false, null);
+                valueParams.SetText(1, "Msg", ResourceExternal.LoadResString(54618, ""), false, false, null);
                 valueParams.SetDate(2, "ETime", DateTime.Now, false, null);
                 m_oDba.UpdateTable("ES_TaskSche", valueParams, keyParams, null, null, null);
                 m_oDba.CommitTrans();
@@ -76,7 +76,7 @@ class TaskRunner: BaseDBOperator {
                 string remindName = "";
                 if (currentTask.TaskType == CESEnum_AutoTaskType.EX)
                 {
-                    title = MessageCatalog.dd(54613, "");
+                    title = ResourceExternal.LoadResString(54613, "");
                     ESBKPlanRepo eSBKPlanRepo = new ESBKPlanRepo();
                     eSBKPlanRepo.Connect(m_oConnState, "", "");
                     cESBKPlan plan = eSBKPlanRepo.GetOne(currentTask.TaskId);
@@ -105,13 +105,13 @@ class TaskRunner: BaseDBOperator {
                 }
                 else if (currentTask.TaskType == CESEnum_AutoTaskType.BK)
                 {
-                    title = MessageCatalog.dd(54614, "");
+                    title = ResourceExternal.LoadResString(54614, "");
                     // Types gated on feature <= 0 only record a message. succeeded stays false and
                     // result stays true, so the row ends in State 2 without raising an error
                     // notification.
                     if (m_oConnState.loginInfo.feature <= 0)
                     {
-                        message = MessageCatalog.dd(54619, "");
+                        message = ResourceExternal.LoadResString(54619, "");
                     }
                     else
                     {
@@ -237,10 +237,10 @@ class TaskRunner: BaseDBOperator {
                 {
                     if (currentTask.TaskType == CESEnum_AutoTaskType.ER)
                     {
-                        title = MessageCatalog.dd(54615, "");
+                        title = ResourceExternal.LoadResString(54615, "");
                         if (m_oConnState.loginInfo.feature <= 0)
                         {
-                            message = MessageCatalog.dd(54619, "");
+                            message = ResourceExternal.LoadResString(54619, "");
                         }
                         else
                         {
@@ -271,7 +271,7 @@ class TaskRunner: BaseDBOperator {
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.RT)
                     {
-                        title = MessageCatalog.dd(54616, "");
+                        title = ResourceExternal.LoadResString(54616, "");
                         ESDelTaskRepo eSDelTaskRepo = new ESDelTaskRepo();
                         ESDelTask esdelTask = null;
                         CESTypeConnState connState = m_oConnState;
@@ -297,7 +297,7 @@ class TaskRunner: BaseDBOperator {
                         title = "Tmp-Smart-Remind";
                         if (m_oConnState.loginInfo.feature <= 0)
                         {
-                            message = MessageCatalog.dd(54619, "");
+                            message = ResourceExternal.LoadResString(54619, "");
                         }
                         else
                         {
@@ -328,10 +328,10 @@ class TaskRunner: BaseDBOperator {
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.AC || currentTask.TaskType == CESEnum_AutoTaskType.GC)
                     {
-                        title = MessageCatalog.dd(54617, "");
+                        title = ResourceExternal.LoadResString(54617, "");
                         if (m_oConnState.loginInfo.feature <= 0)
                         {
-                            message = MessageCatalog.dd(54619, "");
+                            message = ResourceExternal.LoadResString(54619, "");
                         }
                         else
                         {
@@ -360,10 +360,10 @@ class TaskRunner: BaseDBOperator {
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.RS)
                     {
                         // The second argument is the default text used with the resource key.
-                        title = MessageCatalog.dd("R54620", "定时重存表单");
+                        title = ResourceExternal.LoadResString("R54620", "定时重存表单");
                         if (m_oConnState.loginInfo.feature <= 0)
                         {
-                            message = MessageCatalog.dd(54619, "");
+                            message = ResourceExternal.LoadResString(54619, "");
                         }
                         else
                         {
@@ -405,10 +405,10 @@ class TaskRunner: BaseDBOperator {
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.IDT)
                     {
-                        title = MessageCatalog.dd("R54621", "定时初始化数据");
+                        title = ResourceExternal.LoadResString("R54621", "定时初始化数据");
                         if (m_oConnState.loginInfo.feature <= 0)
                         {
-                            message = MessageCatalog.dd(54619, "");
+                            message = ResourceExternal.LoadResString(54619, "");
                         }
                         else
                         {
@@ -436,10 +436,10 @@ class TaskRunner: BaseDBOperator {
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.RDT)
                     {
-                        title = MessageCatalog.dd("R54622", "定时修复数据");
+                        title = ResourceExternal.LoadResString("R54622", "定时修复数据");
                         if (m_oConnState.loginInfo.feature <= 0)
                         {
-                            message = MessageCatalog.dd(54619, "");
+                            message = ResourceExternal.LoadResString(54619, "");
                         }
                         else
                         {
@@ -465,7 +465,7 @@ class TaskRunner: BaseDBOperator {
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.LOGBK)
                     {
-                        title = MessageCatalog.dd("R54623", "定时日志备份");
+                        title = ResourceExternal.LoadResString("R54623", "定时日志备份");
                         ESLogBKPlanRepo eSLogBKPlanRepo = new ESLogBKPlanRepo();
                         eSLogBKPlanRepo.Connect(m_oConnState);
                         ESLogBKPlan logPlan = eSLogBKPlanRepo.GetOne(currentTask.TaskId);

@@ -14,6 +14,8 @@ namespace CoESDBWrapperLib_x64
         bool Connect(string server, int port, string proxy, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string culture);
         bool Connect(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb, string sesId, string clnVersion, out int feature, out int edition, out int mainJlh);
         bool A1F34FD();
+        bool B2F8176(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb,
+            string sesId, string clnVersion);
         bool A1F34FD4(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal,
             int isWeb, string sesId, string clnVersion, out int feature, out int un, out int licType);
         bool SetupConnect(string server, int port, object proxy, string db, string token, int dbmsType, int driverType,
@@ -65,6 +67,14 @@ namespace CoESDBWrapperLib_x64
         public bool D6D7BD26(out int year, out int month, out int day)
         {
             year = month = day = 0;
+            Refuse();
+            return false;
+        }
+
+        /// <summary>The licence check of the ES server's scheduler (which then reads the licensed features): refuses.</summary>
+        public bool B2F8176(string server, int port, string db, string token, int dbmsType, int driverType, int isLocal, int isWeb,
+            string sesId, string clnVersion)
+        {
             Refuse();
             return false;
         }

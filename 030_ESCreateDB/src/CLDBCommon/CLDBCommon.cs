@@ -33,6 +33,7 @@ namespace CLDBCommon
         netBI = MiviBex, // MiviBex.Web's spelling
 
         ObmeNix = Web, // the mobile web site
+        AA = Service, // ESSvr3's spelling (the ES server's scheduler)
     }
 
     public enum CESEnum_CompOp

@@ -196,8 +196,8 @@ namespace ESSvr3 {
           el();
           if (!dr.AutoCommit()) {
             em(dr.ErrInfo);
-            string s = MessageCatalog.dd(27303, "") + dr.ErrInfo.ErrDescription;
-            DBHelper.LogSysAction(dw, dk, MessageCatalog.dd(27304, ""), s);
+            string s = ResourceExternal.LoadResString(27303, "") + dr.ErrInfo.ErrDescription;
+            DBHelper.LogSysAction(dw, dk, ResourceExternal.LoadResString(27304, ""), s);
             dw.CommitTrans();
           }
         }
@@ -466,7 +466,7 @@ namespace ESSvr3 {
           m.Connect(dks);
 
           var sid = rs.get_fieldsText("sesId");
-          if (m.TerminateSession(sid, timeOut > 0 ? MessageCatalog.dd(27305, "") : "")) {
+          if (m.TerminateSession(sid, timeOut > 0 ? ResourceExternal.LoadResString(27305, "") : "")) {
             delSession += "," + sid;
             ret++;
             Pubfunc.f_appItemToList(rs.get_fieldsText("UserName"), ref userNames);
@@ -487,14 +487,14 @@ namespace ESSvr3 {
         }
         string lStr = "";
         if (ret > 0) {
-          lStr = MessageCatalog.de(27301, new string[] { ret.ToString() }) + ", " + userNames;
+          lStr = ResourceExternal.ErrMsg(27301, new string[] { ret.ToString() }) + ", " + userNames;
         }
         if (errsCount > 0) {
-          lStr = lStr + MessageCatalog.de(27302, new string[] { errsCount.ToString() });
+          lStr = lStr + ResourceExternal.ErrMsg(27302, new string[] { errsCount.ToString() });
           lStr += errs;
         }
 
-        DBHelper.LogSysAction(dw, dk, MessageCatalog.dd(27300, ""), lStr);
+        DBHelper.LogSysAction(dw, dk, ResourceExternal.LoadResString(27300, ""), lStr);
         dw.CommitTrans();
       } catch (Exception ex) {
         em(-1, ex.Message);
