@@ -9,7 +9,8 @@ using Xunit;
 
 namespace ESSvr3_Tests
 {
-    public class ServerInterfaceTests : IClassFixture<EsDatabase>
+    [Collection("ES database")]
+    public class ServerInterfaceTests
     {
         private readonly EsDatabase m_db;
 

@@ -38,6 +38,33 @@ create table if not exists ES_Application (
     primary key (AppId)
 )
 ;
+-- The system's scheduled tasks (database and log backups) and the scheduler's intervals, as in an application database.
+create table if not exists ES_AutoTask (
+    TaskId int,
+    TaskName varchar(50),
+    TaskDesc varchar(500),
+    TaskType int,
+    CTime timestamp,
+    SchType int,
+    Cycle int,
+    CycleNum int,
+    Wk varchar(7),
+    Md int,
+    Tod int,
+    StartTime timestamp,
+    EndTime timestamp,
+    IntervalUnit int,
+    HInterval int,
+    SchDesc varchar(500),
+    Months varchar(50),
+    Enable int,
+    BaseTime timestamp,
+    Times int,
+    CustomUnit int,
+    CustomInterval int,
+    primary key (TaskId)
+)
+;
 create table if not exists ES_BKPlan (
     TaskId int,
     Path varchar(500),
@@ -383,6 +410,13 @@ create table if not exists ES_SysInfo (
     primary key (Id)
 )
 ;
+create table if not exists ES_SysOpInterval (
+    OpId int,
+    Interval int,
+    UpdTime timestamp,
+    primary key (OpId)
+)
+;
 create table if not exists ES_SysLog (
     LogId varchar(20),
     OpTime timestamp,
@@ -396,7 +430,7 @@ create table if not exists ES_TaskSche (
     TaskId int,
     pTime timestamp,
     eTime timestamp,
-    state int,
+    state int default 0, -- 0 pending (the scheduler reads State=0), 1 done, 2 failed
     msg varchar(1000),
     Db varchar(256),
     primary key (schNo)
@@ -564,6 +598,9 @@ from ES_WxMp a
 insert into es_sysId (idName, maxId) select 1, 0 where not exists (select 1 from es_sysId where idName = 1)
 ;
 insert into ES_SysInfo (Id) select 1 where not exists (select 1 from ES_SysInfo)
+;
+-- The scheduler's six intervals (ESSysSettingRepo.GetSysOpInteval), each in minutes; the system console updates them.
+insert into ES_SysOpInterval (OpId, Interval) select v, 1 from generate_series(1, 6) v where not exists (select 1 from ES_SysOpInterval)
 ;
 -- ESSessionRepo.BeginOne runs "ES_p_newSession computer, ip, appDb, userId, loginType, openId, authToken,
 -- authTokenExpire, serverName": a session row in ES_SesLog with a new SesId (counter SysIdSesId, 14), the

@@ -531,7 +531,7 @@ namespace ESCore.BO.Admin
                 this.ClearValuesAndFilter();
                 int nSchNo = DBHelper.GetSysId(st, CESEnum_SysId.SysIdSchNo, 1, "ESSystem");
                 BOTable sub1 = this.SubTable("ES_TaskSche");
-                sub1.SetFldValue("SchNo", nSchNo, nSchNo);
+                sub1.SetFldValue("SchNo", nSchNo, nSchNo, 0);
                 sub1.SetFldValue("TaskId", tId);
                 sub1.SetFldValue("Db", dba.db);
                 sub1.SetFldValue("pTime", pTime );

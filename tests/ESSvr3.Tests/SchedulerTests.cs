@@ -1,0 +1,279 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Net.Sockets;
+using System.Threading;
+using CLDBCommon;
+using ES_Tests;
+using ESSvr3;
+using Lorsario.Zenvaro.Core;
+using Novell.Directory.Ldap;
+using Xunit;
+
+namespace ESSvr3_Tests
+{
+    /// <summary>
+    /// The scheduler as the native ES server calls it, on this machine's ESSystem and application database. The host
+    /// creates it after ESSvrInterface.Start, whose licence check refuses here: the tests begin behind that check. The
+    /// scheduler's own licence check (SchedulerService: no licensed features) stays in force; a TaskRunner test
+    /// begins behind it with the licensed connection state that check would give.
+    /// </summary>
+    [Collection("ES database")]
+    public class SchedulerTests
+    {
+        private const string Base = "dc=es,dc=test", Admin = "cn=admin,dc=es,dc=test", AdminPwd = "secret";
+        private readonly EsDatabase m_db;
+
+        public SchedulerTests(EsDatabase db)
+        {
+            m_db = db;
+        }
+
+        [Fact]
+        public void PeriodicTasksEndTheSessionsIdleLongerThanTheTimeout()
+        {
+            ESSysSettingRepo repo = new ESSysSettingRepo();
+            repo.Connect(m_db.Sys);
+            Dictionary<int, int> op = new Dictionary<int, int>();
+            for (int i = 1; i <= 6; i++) op.Add(i, 1);
+            Assert.True(repo.SaveSysOpInteval(op), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            EsDatabase.Exec(sys, "update ES_SysInfo set TimeOut = 30, TimeOutExceptionUsers = null where Id = 1");
+            ESUser u = m_db.NewUser("Pw-12345");
+            int idle = 7000000 + u.Id, active = 7100000 + u.Id;
+            EsDatabase.Exec(sys, string.Format("insert into ES_SesLog (SesId, AppId, UserId, UserLogin, UserName, BeginTime, LastActTime) values "
+                + "({0}, {2}, {3}, '{4}', '{4}', localtimestamp - interval '2 hours', localtimestamp - interval '1 hour'), "
+                + "({1}, {2}, {3}, '{4}', '{4}', localtimestamp, localtimestamp)", idle, active, EsDatabase.AppId, u.Id, u.Login));
+
+            SchedulerService s = new SchedulerService();
+            Assert.Equal(1, s.RunPeriodicTasks());
+            Assert.Equal(idle.ToString(), s.DelSessions);
+            Assert.Equal(0, s.ErrNumber);
+            Assert.Equal(0, sys.ExecQuery("select 1 from ES_SesLog where SesId = " + idle).rowCount);
+            Assert.Equal(1, sys.ExecQuery("select 1 from ES_SesLog where SesId = " + active).rowCount);
+        }
+
+        [Fact]
+        public void ADueAutoFillTaskStopsAtTheSchedulersLicenceCheck()
+        {
+            int schNo = NewFillPlan(out cTmp t, out ESRtTable table, out ESAFPlan plan);
+            DateTime planned = PlanTime(schNo);
+
+            SchedulerService s = new SchedulerService();
+            double pTime = 0;
+            Assert.Equal(1, s.GetFstSch(ref pTime));
+            Assert.Equal(planned, DateTime.FromOADate(pTime), TimeSpan.FromSeconds(1));
+            int hasAutoRmd = 0;
+            s.ExecSche(ref pTime, ref hasAutoRmd);
+            Assert.Equal(0, pTime);
+            IESRecordset rs = m_db.Dba("ESSystem").ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(2, rs.get_fieldsInt("State"));
+            Assert.Equal(ResourceText(54619), rs.get_fieldsText("Msg"));
+            Assert.Equal(0, m_db.Dba().ExecQuery("select 1 from " + table.Name).rowCount);
+        }
+
+        /// <summary>Issue 4: cESM's case creation keeps the lock and hidden fields in local tables whose names the code hides.</summary>
+        [Fact]
+        public void BehindTheLicenceTheAutoFillRecordsTheCaseCreationErrorAndIsScheduledForTheNextDay()
+        {
+            int schNo = NewFillPlan(out cTmp t, out ESRtTable table, out ESAFPlan plan);
+            DateTime planned = PlanTime(schNo);
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            Assert.Equal(EsDatabase.AppDb, runner.DbName);
+            int affected = 0;
+            string caseIds = "";
+            Assert.False(runner.ExecuteTask(ref affected, ref caseIds));
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(2, rs.get_fieldsInt("State"));
+            Assert.Contains(plan.Name + ": new case " + t.RtId + " error:(-1)Error in ESWebBook.NewCase:CaseNew-" + EsDatabase.AppDb, rs.get_fieldsText("Msg"));
+            Assert.Contains("Error in cESM.CaseNew: Field 'rtid' not defined in table ''", runner.ErrDescription);
+            Assert.Equal(0, m_db.Dba().ExecQuery("select 1 from " + table.Name).rowCount);
+            Assert.Equal(1, runner.LoadTask(true));
+            Assert.Equal(planned.AddDays(1), DateTime.FromOADate(runner.PlanTimeOle), TimeSpan.FromSeconds(1));
+        }
+
+        /// <summary>GetFstSch takes the earliest pending row of all databases; ExecSche runs it and hands back the next one.
+        /// A disabled task is not scheduled again.</summary>
+        [Fact]
+        public void TheEarliestTaskRunsFirstAndADisabledTaskIsNotScheduledAgain()
+        {
+            int later = NewFillPlan(out cTmp t1, out ESRtTable table1, out ESAFPlan plan1);
+            int first = NewFillPlan(out cTmp t2, out ESRtTable table2, out ESAFPlan plan2);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            EsDatabase.Exec(sys, "update ES_TaskSche set State = 0 where SchNo = " + later);
+            EsDatabase.Exec(sys, "update ES_TaskSche set PTime = PTime - interval '1 minute' where SchNo = " + first);
+            DateTime laterTime = PlanTime(later), firstTime = PlanTime(first);
+
+            SchedulerService s = new SchedulerService();
+            double pTime = 0;
+            Assert.Equal(2, s.GetFstSch(ref pTime));
+            Assert.Equal(firstTime, DateTime.FromOADate(pTime), TimeSpan.FromSeconds(1));
+            int hasAutoRmd = 0;
+            Assert.Equal(1, s.ExecSche(ref pTime, ref hasAutoRmd));
+            Assert.Equal(laterTime, DateTime.FromOADate(pTime), TimeSpan.FromSeconds(1));
+            Assert.Equal(2, sys.ExecQuery("select State from ES_TaskSche where SchNo = " + first).get_fieldsInt("State"));
+
+            EsDatabase.Exec(m_db.Dba(), "update ES_AutoTask set Enable = 0 where TaskId = " + plan1.Id);
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            int affected = 0;
+            string caseIds = "";
+            runner.ExecuteTask(ref affected, ref caseIds);
+            Assert.Equal(0, runner.LoadTask(true));
+        }
+
+        [Fact]
+        public void BehindTheLicenceTheLdapSyncTaskImportsTheDirectoryUsers()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), m_db.Unique("slapd"));
+            TcpListener free = new TcpListener(System.Net.IPAddress.Loopback, 0);
+            free.Start();
+            int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
+            free.Stop();
+            Process slapd = StartSlapd(dir, port);
+            try
+            {
+                string wang = m_db.Unique("wang");
+                LdapConnection conn = new LdapConnection();
+                conn.Connect("127.0.0.1", port);
+                conn.Bind(LdapConnection.Ldap_V3, Admin, AdminPwd);
+                conn.Add(Entry(Base, "dcObject,organization", "dc=es", "o=es"));
+                conn.Add(Entry("uid=" + wang + "," + Base, "inetOrgPerson", "uid=" + wang, "cn=Wang " + wang, "sn=Wang"));
+                conn.Disconnect();
+                EsDatabase.Exec(m_db.Dba(), string.Format("update ES_HomeInfo set LdEnable = 1, LdHost = '127.0.0.1', LdPort = {0}, LdBaseDn = '{1}', "
+                    + "LdBindDn = '{2}', LdPasswd = '{3}', LDUidFirst = 1, LDFilter = null", port, Base, Admin, AdminPwd));
+                // The user manager's settings page saves the sync task with its schedule.
+                ESSyncLdapRepo sync = new ESSyncLdapRepo();
+                sync.Connect(m_db.App, "", "");
+                ESSyncLdap task = sync.GetOne();
+                task.HasSche = true;
+                Daily(task.Schedule);
+                Assert.True(sync.Save(ref task), sync.ErrDescription);
+                IDBAccessor sys = m_db.Dba("ESSystem");
+                int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                    task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+                Only(schNo);
+
+                TaskRunner runner = Licensed();
+                Assert.Equal(1, runner.LoadTask(true));
+                int affected = 0;
+                string caseIds = "";
+                Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+                IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+                Assert.Equal(1, rs.get_fieldsInt("State"));
+                Assert.Equal(ResourceText(54617) + ": succeeded.", rs.get_fieldsText("Msg"));
+                ESUserRepo users = new ESUserRepo();
+                users.Connect(m_db.App, "", "");
+                ESUser u = users.GetOne(wang, CESEnum_KeyName.esByNo);
+                Assert.NotNull(u);
+                Assert.Equal("uid=" + wang + "," + Base, u.LdDn);
+            }
+            finally
+            {
+                slapd.Kill();
+                slapd.WaitForExit(5000);
+                EsDatabase.Exec(m_db.Dba(), "update ES_HomeInfo set LdEnable = 0, LdHost = null");
+            }
+        }
+
+        /// <summary>The earliest pending row only, as the scheduler sees it: rows of the other tests are set aside.</summary>
+        private void Only(int schNo)
+        {
+            EsDatabase.Exec(m_db.Dba("ESSystem"), "update ES_TaskSche set State = 3 where State = 0 and SchNo <> " + schNo);
+        }
+
+        private DateTime PlanTime(int schNo)
+        {
+            return m_db.Dba("ESSystem").ExecQuery("select PTime from ES_TaskSche where SchNo = " + schNo).get_fieldsDate("PTime", DateTime.MinValue);
+        }
+
+        private static string ResourceText(int id)
+        {
+            return "Undefined Resource R" + id;
+        }
+
+        private TaskRunner Licensed()
+        {
+            CESTypeConnState st = m_db.Sys;
+            st.loginInfo.feature = 1;
+            TaskRunner runner = new TaskRunner();
+            runner.Connect(st);
+            return runner;
+        }
+
+        private static LdapEntry Entry(string dn, string classes, params string[] values)
+        {
+            LdapAttributeSet set = new LdapAttributeSet();
+            set.Add(new LdapAttribute("objectClass", classes.Split(',')));
+            foreach (string v in values)
+            {
+                int i = v.IndexOf('=');
+                set.Add(new LdapAttribute(v.Substring(0, i), v.Substring(i + 1)));
+            }
+            return new LdapEntry(dn, set);
+        }
+
+        /// <summary>slapd (Debian's) in the foreground with a directory of its own under dir, listening on 127.0.0.1:port.</summary>
+        private static Process StartSlapd(string dir, int port)
+        {
+            Directory.CreateDirectory(Path.Combine(dir, "db"));
+            string conf = Path.Combine(dir, "slapd.conf");
+            File.WriteAllText(conf, string.Join("\n", "include /etc/ldap/schema/core.schema", "include /etc/ldap/schema/cosine.schema",
+                "include /etc/ldap/schema/inetorgperson.schema", "modulepath /usr/lib/ldap", "moduleload back_mdb", "database mdb",
+                "suffix \"" + Base + "\"", "rootdn \"" + Admin + "\"", "rootpw " + AdminPwd, "directory " + Path.Combine(dir, "db"), ""));
+            Process p = Process.Start(new ProcessStartInfo("/usr/sbin/slapd", "-d 0 -f " + conf + " -h ldap://127.0.0.1:" + port + "/")
+            { UseShellExecute = false });
+            for (int i = 0; i < 100; i++)
+            {
+                try
+                {
+                    using (new TcpClient("127.0.0.1", port)) return p;
+                }
+                catch (SocketException)
+                {
+                    Thread.Sleep(100);
+                }
+            }
+            throw new Exception("slapd did not start on port " + port);
+        }
+
+        private static void Daily(ESSchedule sche)
+        {
+            sche.Cycle = CESEnum_TimeUnit.tuDay;
+            sche.StartTime = DateTime.Now;
+            sche.EndTime = DateTime.Now.AddYears(1);
+            sche.Wks = "1111111";
+            sche.Months = "";
+            sche.TimesOneDay = 1;
+            sche.Interval = 1;
+        }
+
+        /// <summary>A daily auto-fill plan of a new template, saved as the plan page saves it; its pending schedule row alone.</summary>
+        private int NewFillPlan(out cTmp t, out ESRtTable table, out ESAFPlan plan)
+        {
+            ESUser u = m_db.NewUser("Pw-12345");
+            table = null;
+            t = m_db.NewTemplate(m_db.As(u), ref table);
+            // The template's workbook, as the designer uploads it (the case is made from it).
+            EsDatabase.Exec(m_db.Dba(), "update ES_TmpAdd set TmpFile = decode('d0cf11e0a1b11ae1', 'hex') where RtId = '" + t.RtId + "'");
+            ESAFPlanRepo plans = new ESAFPlanRepo();
+            plans.Connect(m_db.App, "", "");
+            plan = new ESAFPlan();
+            plan.Name = m_db.Unique("fill");
+            plan.RtIds = t.RtId;
+            plan.UserId = u.Id;
+            plan.CreatorId = u.Id;
+            plan.Type = 1;
+            Daily(plan.Schedule);
+            Assert.True(plans.Save(plan), plans.ErrDescription);
+            int schNo = m_db.Dba("ESSystem").ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                plan.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+            Assert.NotEqual(0, schNo);
+            Only(schNo);
+            return schNo;
+        }
+    }
+}
