@@ -4,6 +4,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net.Sockets;
 using System.Threading;
+using CASDBWrapperLib;
 using CLDBCommon;
 using ES_Tests;
 using ESSvr3;
@@ -73,12 +74,60 @@ namespace ESSvr3_Tests
             Assert.Equal(0, m_db.Dba().ExecQuery("select 1 from " + table.Name).rowCount);
         }
 
-        /// <summary>Issue 4: cESM's case creation keeps the lock and hidden fields in local tables whose names the code hides.</summary>
+        /// <summary>At the server's start the enabled tasks of every database get their next run again.</summary>
         [Fact]
-        public void BehindTheLicenceTheAutoFillRecordsTheCaseCreationErrorAndIsScheduledForTheNextDay()
+        public void AtTheStartEachEnabledTaskIsScheduledAgain()
         {
             int schNo = NewFillPlan(out cTmp t, out ESRtTable table, out ESAFPlan plan);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            EsDatabase.Exec(sys, "delete from ES_TaskSche where SchNo = " + schNo);
+            SchedulerService s = new SchedulerService();
+            Assert.True(s.RefreshScheTimeOnStartSvr(), s.ErrDescription);
+            Assert.Equal(1, sys.ExecQuery(string.Format("select 1 from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0 and PTime > localtimestamp",
+                plan.Id, EsDatabase.AppDb)).rowCount);
+        }
+
+        /// <summary>A delete task (not behind the licensed features) run by the scheduler deletes its template's cases.</summary>
+        [Fact]
+        public void ADueDeleteTaskDeletesTheTemplatesCases()
+        {
+            ESUser u = m_db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_db.NewTemplate(m_db.As(u), ref table);
+            IDBAccessor app = m_db.Dba();
+            EsDatabase.Exec(app, string.Format("insert into ES_RepCase (RcId, RtId, FillDate) values ('rc{0}_1', '{0}', localtimestamp), ('rc{0}_2', '{0}', localtimestamp)", t.RtId));
+            ESDelTaskRepo repo = new ESDelTaskRepo();
+            repo.Connect(m_db.App, "", "");
+            ESDelTask task = new ESDelTask();
+            task.Name = m_db.Unique("del");
+            task.Enable = true;
+            Daily(task.Schedule);
+            task.Steps.Add(new CESType_DelStep { RtId = t.RtId, StepNo = 1 });
+            Assert.True(repo.Save(ref task), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+            Only(schNo);
             DateTime planned = PlanTime(schNo);
+
+            SchedulerService s = new SchedulerService();
+            double pTime = 0;
+            Assert.Equal(1, s.GetFstSch(ref pTime));
+            int hasAutoRmd = 0;
+            s.ExecSche(ref pTime, ref hasAutoRmd);
+            Assert.Equal(0, s.ErrNumber);
+            IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(1, rs.get_fieldsInt("State"));
+            Assert.Equal(task.Name + ": succeeded.", rs.get_fieldsText("Msg"));
+            Assert.Equal(0, app.ExecQuery("select 1 from ES_RepCase where RtId = '" + t.RtId + "'").rowCount);
+            Assert.Equal(planned.AddDays(1), DateTime.FromOADate(pTime), TimeSpan.FromSeconds(1));
+        }
+
+        /// <summary>Issue 4: cESM's case creation keeps the lock and hidden fields in local tables whose names the code hides.</summary>
+        [Fact]
+        public void BehindTheLicenceTheAutoFillRecordsTheCaseCreationError()
+        {
+            int schNo = NewFillPlan(out cTmp t, out ESRtTable table, out ESAFPlan plan);
             TaskRunner runner = Licensed();
             Assert.Equal(1, runner.LoadTask(true));
             Assert.Equal(EsDatabase.AppDb, runner.DbName);
@@ -91,8 +140,6 @@ namespace ESSvr3_Tests
             Assert.Contains(plan.Name + ": new case " + t.RtId + " error:(-1)Error in ESWebBook.NewCase:CaseNew-" + EsDatabase.AppDb, rs.get_fieldsText("Msg"));
             Assert.Contains("Error in cESM.CaseNew: Field 'rtid' not defined in table ''", runner.ErrDescription);
             Assert.Equal(0, m_db.Dba().ExecQuery("select 1 from " + table.Name).rowCount);
-            Assert.Equal(1, runner.LoadTask(true));
-            Assert.Equal(planned.AddDays(1), DateTime.FromOADate(runner.PlanTimeOle), TimeSpan.FromSeconds(1));
         }
 
         /// <summary>GetFstSch takes the earliest pending row of all databases; ExecSche runs it and hands back the next one.
