@@ -346,8 +346,8 @@ public class ESLogBKPlanRepo : BOSet
         // 添加最近一次的计划到计划表
         int schNo = DBHelper.GetSysId(st, CESEnum_SysId.SysIdSchNo, 1);
         BOTable t = this.SubTable("ES_TaskSche");
-        // The new system id serves as both the value and the row key.
-        t.SetFldValue("SchNo", schNo, schNo);
+        // The new system id is the value and the old (key) value of row 0.
+        t.SetFldValue("SchNo", schNo, schNo, 0);
         t.SetFldValue("TaskId", TaskId);
         t.SetFldValue("Db", st.db);
         t.SetFldValue("PTime", NextTime);

@@ -5,6 +5,7 @@ using System.IO;
 using System.Net.Sockets;
 using System.Threading;
 using CASDBWrapperLib;
+using CE3Rule;
 using CLDBCommon;
 using ES_Tests;
 using ESSvr3;
@@ -121,6 +122,42 @@ namespace ESSvr3_Tests
             Assert.Equal(task.Name + ": succeeded.", rs.get_fieldsText("Msg"));
             Assert.Equal(0, app.ExecQuery("select 1 from ES_RepCase where RtId = '" + t.RtId + "'").rowCount);
             Assert.Equal(planned.AddDays(1), DateTime.FromOADate(pTime), TimeSpan.FromSeconds(1));
+        }
+
+        /// <summary>A due log backup (ESSystem's task) writes the application's operation log into a dated folder.</summary>
+        [Fact]
+        public void ADueLogBackupWritesTheOperationLogToAFile()
+        {
+            string note = m_db.Unique("logged");
+            ESLogRepo log = new ESLogRepo();
+            log.Connect(m_db.App);
+            Assert.True(log.Add(new ESLogItem("Tests", note, CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation)), log.ErrDescription);
+            string dir = Path.Combine(Path.GetTempPath(), m_db.Unique("logbk"));
+            ESLogBKPlanRepo repo = new ESLogBKPlanRepo();
+            repo.Connect(m_db.Sys);
+            ESLogBKPlan plan = new ESLogBKPlan();
+            plan.TaskName = m_db.Unique("logbk");
+            plan.Path = dir;
+            plan.LogScope = 1;
+            plan.AppIds = EsDatabase.AppId.ToString();
+            Daily(plan.Schedule);
+            Assert.True(repo.Save(ref plan), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = 'ESSystem' and State = 0",
+                plan.TaskId)).get_fieldsInt("SchNo", 0);
+            Only(schNo);
+
+            SchedulerService s = new SchedulerService();
+            double pTime = 0;
+            Assert.Equal(1, s.GetFstSch(ref pTime));
+            int hasAutoRmd = 0;
+            s.ExecSche(ref pTime, ref hasAutoRmd);
+            IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(1, rs.get_fieldsInt("State"));
+            Assert.Equal(plan.TaskName + ": succeeded.", rs.get_fieldsText("Msg"));
+            string[] files = Directory.GetFiles(dir, "ESOptLogBackup_" + EsDatabase.AppDb + "_*.txt", SearchOption.AllDirectories);
+            Assert.Single(files);
+            Assert.Contains(note, File.ReadAllText(files[0]));
         }
 
         /// <summary>Issue 4: cESM's case creation keeps the lock and hidden fields in local tables whose names the code hides.</summary>

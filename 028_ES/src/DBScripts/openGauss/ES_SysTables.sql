@@ -164,6 +164,24 @@ create table if not exists ES_LoginStats (
     SesNumber float
 )
 ;
+-- The log backup plans (ESLogBKPlanRepo works in ESSystem).
+create table if not exists ES_LogBkPlan (
+    TaskId int,
+    Path varchar(500),
+    DelOld int,
+    DelNum int,
+    DelUnit int,
+    ClearLog int,
+    LogScope int,
+    primary key (TaskId)
+)
+;
+create table if not exists ES_LogBkPlanApp (
+    TaskId int,
+    AppId int,
+    primary key (TaskId, AppId)
+)
+;
 create table if not exists ES_MailQ (
     AppId int,
     EmType int,
@@ -557,6 +575,11 @@ from ES_LoginLog a
 left join ES_User j1 on j1.userid = a.userid
 ;
 -- ES_v_Notice: each notice with its application's database.
+-- ES_v_LogBkPlan: the code names no source for LastTime; NULL here.
+create or replace view ES_v_LogBkPlan as
+select a.*, cast(null as timestamp) as LastTime
+from ES_LogBkPlan a
+;
 create or replace view ES_v_Notice as
 select a.*, j1.Db
 from ES_Notice a
