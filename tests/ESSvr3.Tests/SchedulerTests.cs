@@ -7,6 +7,7 @@ using System.Threading;
 using CASDBWrapperLib;
 using CE3Rule;
 using CLDBCommon;
+using CommonLib;
 using ES_Tests;
 using ESSvr3;
 using Lorsario.Zenvaro.Core;
@@ -158,6 +159,39 @@ namespace ESSvr3_Tests
             string[] files = Directory.GetFiles(dir, "ESOptLogBackup_" + EsDatabase.AppDb + "_*.txt", SearchOption.AllDirectories);
             Assert.Single(files);
             Assert.Contains(note, File.ReadAllText(files[0]));
+        }
+
+        /// <summary>Behind the licence, a repair task deletes the data rows whose case is missing.</summary>
+        [Fact]
+        public void BehindTheLicenceTheRepairTaskDeletesRowsWithoutACase()
+        {
+            ESUser u = m_db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_db.NewTemplate(m_db.As(u), ref table);
+            IDBAccessor app = m_db.Dba();
+            EsDatabase.Exec(app, string.Format("insert into ES_RepCase (RcId, RtId) values ('rk{0}', '{0}')", t.RtId));
+            EsDatabase.Exec(app, string.Format("insert into {1} (ExcelServerRcId, ExcelServerRtId, Item) values ('rk{0}', '{0}', 'kept'), ('ro{0}', '{0}', 'orphan')", t.RtId, table.Name));
+            ESRepairDataTaskRepo repo = new ESRepairDataTaskRepo();
+            repo.Connect(m_db.App, "", "");
+            ESRepairDataTask task = new ESRepairDataTask();
+            task.Name = m_db.Unique("repair");
+            task.Enable = true;
+            Daily(task.Schedule);
+            task.Steps.Add(new CESType_RepairDataStep { RtId = t.RtId, StepNo = 1, Op = CesEnum_RepairDataOp.Del });
+            Assert.True(repo.Save(ref task), repo.ErrDescription);
+            int schNo = m_db.Dba("ESSystem").ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+            Only(schNo);
+
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            int affected = 0;
+            string caseIds = "";
+            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+            IESRecordset rs = app.ExecQuery("select Item from " + table.Name);
+            Assert.Equal(1, rs.rowCount);
+            Assert.Equal("kept", rs.get_fieldsText("Item"));
+            Assert.Equal(1, m_db.Dba("ESSystem").ExecQuery("select State from ES_TaskSche where SchNo = " + schNo).get_fieldsInt("State"));
         }
 
         /// <summary>Issue 4: cESM's case creation keeps the lock and hidden fields in local tables whose names the code hides.</summary>
