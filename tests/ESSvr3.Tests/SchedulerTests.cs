@@ -214,9 +214,9 @@ namespace ESSvr3_Tests
         }
 
         /// <summary>GetFstSch takes the earliest pending row of all databases; ExecSche runs it and hands back the next one.
-        /// A disabled task is not scheduled again.</summary>
+        /// A disabled task, or one of a custom cycle (9) without an interval, is not scheduled again.</summary>
         [Fact]
-        public void TheEarliestTaskRunsFirstAndADisabledTaskIsNotScheduledAgain()
+        public void TheEarliestTaskRunsFirstAndNoNextRunIsPlannedForADisabledOrIntervalLessTask()
         {
             int later = NewFillPlan(out cTmp t1, out ESRtTable table1, out ESAFPlan plan1);
             int first = NewFillPlan(out cTmp t2, out ESRtTable table2, out ESAFPlan plan2);
@@ -239,6 +239,12 @@ namespace ESSvr3_Tests
             Assert.Equal(1, runner.LoadTask(true));
             int affected = 0;
             string caseIds = "";
+            runner.ExecuteTask(ref affected, ref caseIds);
+            Assert.Equal(0, runner.LoadTask(true));
+
+            NewFillPlan(out cTmp t3, out ESRtTable table3, out ESAFPlan plan3);
+            EsDatabase.Exec(m_db.Dba(), "update ES_AutoTask set Cycle = 9, CustomInterval = 0 where TaskId = " + plan3.Id);
+            Assert.Equal(1, runner.LoadTask(true));
             runner.ExecuteTask(ref affected, ref caseIds);
             Assert.Equal(0, runner.LoadTask(true));
         }
