@@ -84,6 +84,9 @@ public enum CESEnum_AutoTaskType : int {
     RepairData = 13,
     BackupLog = 14,
     SysLog = 1,
+    // ESSvr3's spellings.
+    EX = BackupDB, BK = AutoFill, RT = DelData, ER = Qry, AC = Ldap, GC = LdapNotUpdateDept, TMPSMARTREMIND = TmpRmd,
+    RS = Resave, IDT = InitData, RDT = RepairData, LOGBK = BackupLog,
 }
 public enum CESEnum_BGImgLayout : int {
     Tile = 1,
@@ -381,6 +384,7 @@ public enum CESEnum_ErrType : int {
     CES = ESWebCore, eAPP = ESWebCore, CESBrain = ESWebCore, stage = UserError, other = Customed, sort = Customed,
     Message = Customed, NORMAL = Customed, General = Customed, Custom = Customed, Common = Customed, NoError = Customed,
     ERRTYPE_NOT_SET = Undefined,
+    AG = Customed, UNKNOWN = Undefined, // ESSvr3's spellings.
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.
@@ -633,6 +637,7 @@ public enum CESEnum_LogType : int {
     Login = UserOperation,
     Operation = UserOperation,
     insertRecord = UserOperation, // MiviBex.Web's spelling
+    RZ = AutoTask, // ESSvr3's spelling
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 /// <summary>
@@ -1033,6 +1038,7 @@ public enum CESEnum_SysId : int {
     SysIdPicNo = 33,
     SysIdLinkNo = 34,
     SysIdSchNo = 35,
+    CG = SysIdSchNo, // ESSvr3's spelling
     SysIdTmpClass = 36,
     SysIdNotice = 37,
     SysIdImId = 38,
@@ -1115,6 +1121,9 @@ public enum CESEnum_SysOpInterval : int {
     DataMaxQueryRows = 7,
     DataQueryDays = 8,
     LogDays = 9,
+    // ESSvr3's spellings.
+    esoii_EvClrOutSession = eSysOpDelSession, esoii_EvSetLockTime = eSysOpSetLock, esoii_EvAutoSqlCmd = eSysOpAutoSubmit,
+    esoii_MakeReminderMail = eSysOpSendMail, esoii_MakeNoticeState = eSysOpMakeNotice,
 }
 /// <summary>
 /// unknown is 0, so a style that was never set is not mistaken for a real layout.

@@ -38,6 +38,33 @@ create table if not exists ES_Application (
     primary key (AppId)
 )
 ;
+-- The system's scheduled tasks (database and log backups) and the scheduler's intervals, as in an application database.
+create table if not exists ES_AutoTask (
+    TaskId int,
+    TaskName varchar(50),
+    TaskDesc varchar(500),
+    TaskType int,
+    CTime timestamp,
+    SchType int,
+    Cycle int,
+    CycleNum int,
+    Wk varchar(7),
+    Md int,
+    Tod int,
+    StartTime timestamp,
+    EndTime timestamp,
+    IntervalUnit int,
+    HInterval int,
+    SchDesc varchar(500),
+    Months varchar(50),
+    Enable int,
+    BaseTime timestamp,
+    Times int,
+    CustomUnit int,
+    CustomInterval int,
+    primary key (TaskId)
+)
+;
 create table if not exists ES_BKPlan (
     TaskId int,
     Path varchar(500),
@@ -135,6 +162,24 @@ create table if not exists ES_LoginStats (
     LogTime timestamp,
     LogDate timestamp,
     SesNumber float
+)
+;
+-- The log backup plans (ESLogBKPlanRepo works in ESSystem).
+create table if not exists ES_LogBkPlan (
+    TaskId int,
+    Path varchar(500),
+    DelOld int,
+    DelNum int,
+    DelUnit int,
+    ClearLog int,
+    LogScope int,
+    primary key (TaskId)
+)
+;
+create table if not exists ES_LogBkPlanApp (
+    TaskId int,
+    AppId int,
+    primary key (TaskId, AppId)
 )
 ;
 create table if not exists ES_MailQ (
@@ -383,6 +428,13 @@ create table if not exists ES_SysInfo (
     primary key (Id)
 )
 ;
+create table if not exists ES_SysOpInterval (
+    OpId int,
+    Interval int,
+    UpdTime timestamp,
+    primary key (OpId)
+)
+;
 create table if not exists ES_SysLog (
     LogId varchar(20),
     OpTime timestamp,
@@ -396,7 +448,7 @@ create table if not exists ES_TaskSche (
     TaskId int,
     pTime timestamp,
     eTime timestamp,
-    state int,
+    state int default 0, -- 0 pending (the scheduler reads State=0), 1 done, 2 failed
     msg varchar(1000),
     Db varchar(256),
     primary key (schNo)
@@ -523,6 +575,11 @@ from ES_LoginLog a
 left join ES_User j1 on j1.userid = a.userid
 ;
 -- ES_v_Notice: each notice with its application's database.
+-- ES_v_LogBkPlan: the code names no source for LastTime; NULL here.
+create or replace view ES_v_LogBkPlan as
+select a.*, cast(null as timestamp) as LastTime
+from ES_LogBkPlan a
+;
 create or replace view ES_v_Notice as
 select a.*, j1.Db
 from ES_Notice a
@@ -564,6 +621,9 @@ from ES_WxMp a
 insert into es_sysId (idName, maxId) select 1, 0 where not exists (select 1 from es_sysId where idName = 1)
 ;
 insert into ES_SysInfo (Id) select 1 where not exists (select 1 from ES_SysInfo)
+;
+-- The scheduler's six intervals (ESSysSettingRepo.GetSysOpInteval), each in minutes; the system console updates them.
+insert into ES_SysOpInterval (OpId, Interval) select v, 1 from generate_series(1, 6) v where not exists (select 1 from ES_SysOpInterval)
 ;
 -- ESSessionRepo.BeginOne runs "ES_p_newSession computer, ip, appDb, userId, loginType, openId, authToken,
 -- authTokenExpire, serverName": a session row in ES_SesLog with a new SesId (counter SysIdSesId, 14), the
