@@ -81,12 +81,7 @@ namespace EsWeb.Tests
         /// </summary>
         public cTmp NewTemplate(string name)
         {
-            CESTypeConnState st = Sys;
-            st.db = AppDb;
-            st.loginInfo.userId = 1;
-            st.loginInfo.userLogin = "admin";
-            st.loginInfo.userName = "admin";
-            st.loginInfo.appId = AppId;
+            CESTypeConnState st = AdminSt();
             cTmpRepo tr = new cTmpRepo();
             tr.Connect(st, "", "");
             cTmp t = new cTmp();
@@ -100,6 +95,7 @@ namespace EsWeb.Tests
             table.RtId = t.RtId;
             ESRtField f = new ESRtField();
             f.Name = "Item";
+            f.RealName = "Item";
             f.BaseType = CESEnum_BaseType.esBaseTypeString;
             f.L = 50;
             f.RtId = t.RtId;
@@ -107,6 +103,18 @@ namespace EsWeb.Tests
             Assert.True(rr.Add(ref table, true), rr.ErrDescription);
             Exec(Dba(), "update ES_WebApiSetting set AllowObjIds = AllowObjIds || '," + t.ObjId + "'");
             return t;
+        }
+
+        /// <summary>The application database as its administrator (user 1) works in it.</summary>
+        public CESTypeConnState AdminSt()
+        {
+            CESTypeConnState st = Sys;
+            st.db = AppDb;
+            st.loginInfo.userId = 1;
+            st.loginInfo.userLogin = "admin";
+            st.loginInfo.userName = "admin";
+            st.loginInfo.appId = AppId;
+            return st;
         }
 
         /// <summary>A user of the application database with the password pwd, saved as the user manager saves one.</summary>

@@ -2193,7 +2193,7 @@ create table if not exists ES_StdClass (
 create table if not exists ES_StdFld (
     FldId int,
     StdId int,
-    Op int,
+    Op int default 0,
     OrdType int,
     UpdTime timestamp,
     GrpInList int,
@@ -3701,20 +3701,24 @@ create or replace view ES_v_StdClass as
 select a.*, cast(null as varchar) as SuperFullName, cast(null as bigint) as Level
 from ES_StdClass a
 ;
--- ES_v_StdFld: the code names no source for FldName, BaseType, RealName, DtId, SpecialBaseType, TreeName; NULL here.
+-- ES_v_StdFld: a query's field with its base field (ES_DataField). The code names no source for SpecialBaseType, TreeName; NULL here.
 create or replace view ES_v_StdFld as
-select a.*, cast(null as varchar) as FldName, cast(null as int) as BaseType, cast(null as varchar) as RealName, cast(null as int) as DtId, cast(null as int) as SpecialBaseType, cast(null as varchar) as TreeName
+select a.*, f.FldName, f.BaseType, f.RealName, f.DtId, cast(null as int) as SpecialBaseType, cast(null as varchar) as TreeName
 from ES_StdFld a
+left join ES_DataField f on f.fldid = a.fldid
 ;
--- ES_v_Qry: the code names no source for StdName, DsType, DtId, Alias, Filter, Expr, GrpExpr, UseIsNull, MbEnable, DtName; NULL here.
+-- ES_v_Qry: a query with its name, data set and statements (ES_FillStd, as ESQryRepo saves them) and its table's name.
+-- The code names no source for MbEnable; NULL here.
 create or replace view ES_v_Qry as
-select a.*, cast(null as varchar) as StdName, cast(null as int) as DsType, cast(null as int) as DtId, cast(null as varchar(200)) as Alias, cast(null as varchar) as Filter, cast(null as varchar) as Expr, cast(null as varchar) as GrpExpr, cast(null as int) as UseIsNull, cast(null as int) as MbEnable, cast(null as varchar) as DtName
+select a.*, s.StdName, s.DsType, s.DtId, s.Alias, s.Filter, s.Expr, s.GrpExpr, s.UseIsNull, cast(null as int) as MbEnable, d.DtName
 from ES_StdQry a
+left join ES_FillStd s on s.stdid = a.stdid
+left join ES_DataTable d on d.dtid = s.dtid
 ;
--- ES_v_StdQrySubTab: the code names no source for DtName; NULL here.
 create or replace view ES_v_StdQrySubTab as
-select a.*, cast(null as varchar) as DtName
+select a.*, d.DtName
 from ES_StdQrySubTab a
+left join ES_DataTable d on d.dtid = a.dtid
 ;
 -- ES_v_TmpClass: the code names no source for SuperFullName, Level; NULL here.
 create or replace view ES_v_TmpClass as
@@ -3899,6 +3903,23 @@ select t.RtId, a.RoleId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.C, a.U,
 from ES_Acl a
 join ES_Tmp t on t.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
+;
+-- ES_v_UserMenu (cMenuRepo, the users' menus): each template (ObjType 1) and query (ObjType 2) that a user is granted
+-- (ES_Acl, to the user or to one of the user's roles) under its class. ItmType: T with R, W (update) and C of the rights
+-- for a template, V for a query; Id: the template's RtId, the query's StdId. The code names no source for Level; NULL here.
+create or replace view ES_v_UserMenu as
+select case when b.ObjType = 1 then 'T' || case when g.R > 0 then 'R' else '' end || case when g.U > 0 then 'W' else '' end
+        || case when g.C > 0 then 'C' else '' end else 'V' end as ItmType,
+    g.UserId, b.ObjId, g.C, g.R, coalesce(t.RtName, b.ObjName) as Name, c.ClassName as Menu, c.FullName as MenuPath, c.Path as MenuIdPath,
+    cast(null as int) as Level, c.OrdNum, c.OrdPath, t.RtNo, b.ObjType, coalesce(t.RtId, cast(q.StdId as varchar)) as Id, t.RtId,
+    coalesce(t.HasGrp, q.HasGrp) as HasGrp, t.OrdNum as TmpOrdNum, b.BoOrdNum, b.LogoImgData
+from (select a.ObjId, coalesce(ur.UserId, a.UserId) as UserId, max(a.R) as R, max(a.C) as C, max(a.U) as U
+      from ES_Acl a left join ES_UserRole ur on ur.RoleId = a.RoleId group by a.ObjId, coalesce(ur.UserId, a.UserId)) g
+join ES_BO b on b.objid = g.objid
+left join ES_Tmp t on t.objid = b.objid
+left join ES_StdQry q on q.objid = b.objid
+left join ES_TmpClass c on c.classid = b.classid
+where (t.RtId is not null and (g.R > 0 or g.U > 0 or g.C > 0)) or (q.StdId is not null and g.R > 0)
 ;
 create or replace view ES_v_Witodo as
 select t.WiId, t.UserId, u.UserName, u.AccState, u.Email, u.OrdNum

@@ -1,0 +1,99 @@
+using System;
+using System.Net.Http;
+using System.Text;
+using ESCore3;
+using CLDBCommon;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>A custom query's data through the web API (GetQryData), and the templates a user may open through the MCP (GetTmpList).</summary>
+    [Collection("site")]
+    public class QueryTests
+    {
+        readonly Site m_site;
+
+        public QueryTests(Site site)
+        {
+            m_site = site;
+        }
+
+        static string Unique(string prefix)
+        {
+            return prefix + Guid.NewGuid().ToString("N").Substring(0, 8);
+        }
+
+        /// <summary>A query over a data table and all its fields, saved as the designer saves one and allowed to the web API key.</summary>
+        cESQry NewQuery(string name, string dtName)
+        {
+            CESTypeConnState st = m_site.AdminSt();
+            ESDBTableRepo tables = new ESDBTableRepo();
+            tables.Connect(st);
+            ESDBTable dt = tables.GetAll(new CESType_FilterTable { dtNames = dtName }, true).Item(dtName);
+            cESQry q = new cESQry();
+            q.Name = name;
+            q.No = name;
+            q.Ds.DtId = dt.Id;
+            q.Ds.DtName = dt.Name;
+            foreach (ESDBField f in dt.Fields)
+                q.AddFld(new cESQryFld { FldId = f.Id, FldName = f.Name, BaseType = f.BaseType, RealName = f.RealName, DtId = dt.Id });
+            ESQryRepo repo = new ESQryRepo();
+            repo.Connect(st, "", "");
+            Assert.True(repo.Save(ref q), repo.ErrDescription);
+            Site.Exec(m_site.Dba(), "update ES_WebApiSetting set AllowObjIds = AllowObjIds || '," + q.ObjId + "'");
+            return q;
+        }
+
+        /// <summary>The query gives its table's rows; a condition on one of its fields narrows them, one on a field it hasn't is refused.</summary>
+        [Fact]
+        public void GetQryDataGivesTheRowsTheConditionSelects()
+        {
+            string name = Unique("qry");
+            m_site.NewTemplate(name);
+            Site.Exec(m_site.Dba(), "insert into " + name + "_t (Item) values ('Bolts'), ('Nuts')");
+            cESQry q = NewQuery(name, name + "_t");
+
+            JObject all = m_site.Call("GetQryData", new { qryName = name, pageNo = 1 });
+            Assert.True((int?)all["errcode"] == 0, all.ToString());
+            Assert.Equal(2, (int)all["total"]);
+            Assert.Contains("Bolts", all["records"].ToString());
+
+            JObject some = m_site.Call("GetQryData", new { qryName = name, pageNo = 1, cond = new[] { new { field = name + "_t.Item", op = "=", value = "Nuts" } } });
+            Assert.True((int?)some["errcode"] == 0, some.ToString());
+            Assert.Equal(1, (int)some["total"]);
+            Assert.Contains("Nuts", some["records"].ToString());
+            Assert.DoesNotContain("Bolts", some["records"].ToString());
+
+            JObject wrong = m_site.Call("GetQryData", new { qryName = name, pageNo = 1, cond = new[] { new { field = name + "_t.Nothing", op = "=", value = "x" } } });
+            Assert.NotEqual(0, (int)wrong["errcode"]);
+        }
+
+        /// <summary>The MCP template list of a token's user holds the template he is granted reading and not one he isn't.</summary>
+        [Fact]
+        public void McpGetTmpListListsTheTemplatesTheUserMayOpen()
+        {
+            ESUser u = m_site.NewUser(Unique("mcp"), "Pw-12345");
+            cTmp granted = m_site.NewTemplate(Unique("open"));
+            cTmp other = m_site.NewTemplate(Unique("shut"));
+            cTmpRepo tr = new cTmpRepo();
+            tr.Connect(m_site.AdminSt(), "", "");
+            granted.Acl.Add(new cBOAci { AuthBy = 1, UserId = u.Id, R = true });
+            cBO bo = granted;
+            Assert.True(tr.UpdAcl(ref bo), tr.ErrDescription);
+
+            string token = JwtHelper.CreateToken(new Models.McpJwtUser { sub = u.Login, es_uid = u.Id, es_db = Site.AppDb, es_name = u.Name });
+            using (var c = m_site.Client())
+            {
+                var req = new HttpRequestMessage(HttpMethod.Post, "api/mcp/GetTmpList");
+                req.Headers.Add("Authorization", "Bearer " + token);
+                req.Content = new StringContent(JsonConvert.SerializeObject(new { mode = "queryable" }), Encoding.UTF8, "application/json");
+                JObject r = JObject.Parse(c.SendAsync(req).Result.Content.ReadAsStringAsync().Result);
+                Assert.True((int?)r["errcode"] == 0, r.ToString());
+                Assert.Contains(granted.Name, r["data"].ToString());
+                Assert.DoesNotContain(other.Name, r["data"].ToString());
+            }
+        }
+    }
+}
