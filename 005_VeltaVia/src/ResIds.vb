@@ -11,6 +11,13 @@ Public Module ResIds
     Public Const errMsg_ItemCanntPrefix As String = "errMsg_ItemCanntPrefix"
     Public Const PromptText_txtCannotBlank As String = "PromptText_txtCannotBlank"
     Public Const PromptText_txtCannotBlankExpl As String = "PromptText_txtCannotBlankExpl"
+    ' frmPub_SelectTree's field types
+    Public Const ConstTreeDisp As String = "ConstTreeDisp"
+    Public Const ConstTreeId As String = "ConstTreeId"
+    ' frmDgn_SelFlds: the first letter of a node's name tells a table from a field; the picked lists are comma-joined
+    Public Const conNodeMark_Rt As String = "T"
+    Public Const conNodeMark_RtFielded As String = "F"
+    Public Const conToken_Comma As String = ","
 End Module
 
 ''' <summary>Resource ids of frmDgn_TmpDesigner (the template's designers and their rights).</summary>

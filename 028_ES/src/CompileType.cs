@@ -174,6 +174,7 @@ public enum CESEnum_BaseType : int {
     Tm = esBaseTypeDate, Txt = esBaseTypeString,
     // VeltaVia's frmDgn_FldProp.
     text = esBaseTypeString, Finger = esBaseTypeFpTmp,
+    xsdDecimal = esBaseTypeNum,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -1295,4 +1296,5 @@ public enum CESEnum_TreeStyle : int {
     keylens = 1,
     selfprop = 2,
     DefaultStyle = multiflds,
+    Enum_Grade = multiflds, Enum_CodeName = keylens,
 }

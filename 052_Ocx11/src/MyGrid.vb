@@ -1042,7 +1042,7 @@ Imports System.Xml
         [Long] = eColIsInt
         ColDataTypeTime = eColIsDate
     End Enum
-    Public Function AddCol(header As String, width As Integer, Optional style As CESEnum_GridColEditStyle = CESEnum_GridColEditStyle.eStyleGeneral,
+    Public Function AddCol(header As String, Optional width As Integer = 100, Optional style As CESEnum_GridColEditStyle = CESEnum_GridColEditStyle.eStyleGeneral,
             Optional dataType As CESEnum_GridColDataType = CESEnum_GridColDataType.eColIsString, Optional headAlign As DataGridViewContentAlignment = DataGridViewContentAlignment.MiddleCenter,
             Optional columnIndex_ As Integer = -1, Optional sortMode As DataGridViewColumnSortMode = DataGridViewColumnSortMode.Automatic, Optional valuesAreIcons As Boolean = False, Optional showCheckBox As Boolean = True,
             Optional [checked] As Boolean = False, Optional name As String = "", Optional ImageLayout As DataGridViewImageCellLayout = DataGridViewImageCellLayout.Normal) As Integer

@@ -50,4 +50,32 @@ Public Class TableDialogTests
         Dim saved As ESRtField = repo.GetAll(tmp.RtId, True, False, False).Item(table.Name).Fields.Item("Article")
         Assert.Equal("What is ordered", saved.Prompt)
     End Sub
+
+    ''' <summary>Picking fields (frmDgn_SelFlds, the print settings' field list): the template's fields under their tables,
+    ''' the caller's ticked; OK gives the ticked fields' ids and "table.field" names, comma-joined.</summary>
+    <Fact>
+    Public Sub PickedFieldsComeBackAsIdsAndTableDotNames()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim fields = repo.GetAll(tmp.RtId, True, False, False).Item(table.Name).Fields
+        Dim item As ESRtField = fields.Item("Item"), qty As ESRtField = fields.Item("Qty")
+
+        Dim dlg As New frmDgn_SelFlds()
+        Dim ticked As Boolean
+        AddHandler dlg.Shown, Sub()
+                                  Dim tv As Ocx11.MyTree = CType(dlg.Controls.Find("tv", True).Single(), Ocx11.MyTree)
+                                  ticked = tv.GetNode(conNodeMark_RtFielded & item.Id).Checked
+                                  tv.GetNode(conNodeMark_RtFielded & qty.Id).Checked = True
+                                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim ids As String = CStr(item.Id), names As String = ""
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmp.RtId, "", ids, names))
+        Assert.True(ticked)
+        Assert.Equal(item.Id & "," & qty.Id, ids)
+        Assert.Equal(table.Name & ".Item," & table.Name & ".Qty", names)
+    End Sub
 End Class
