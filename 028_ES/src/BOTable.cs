@@ -3047,12 +3047,15 @@ public class BOTable:BaseDBOperator
 
     #region ---辅助方法---
     /// <summary>
-    /// The view as a FROM item: with its database prefix (and the view name as alias) when
-    /// withDbName is set and the table has a database, else the bracketed view name alone.
+    /// The view as a FROM item of a read: with its database prefix (and the view name as alias)
+    /// when the table has a database, else the bracketed view name alone. Without withDbName, the
+    /// table itself, as the deletes and their checks name it in their conditions.
     /// </summary>
     internal string DbViewName(bool withDbName = true, bool withAlias = true)
     {
-        if (!withDbName || string.IsNullOrEmpty(Db))
+        if (!withDbName)
+            return SqlHelper.AddSquareBrackets(TableName, dba.DBMSType);
+        if (string.IsNullOrEmpty(Db))
             return SqlHelper.AddSquareBrackets(ViewName, dba.DBMSType);
         return GetFromSpec(true, withAlias);
     }

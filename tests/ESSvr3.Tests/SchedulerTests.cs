@@ -23,7 +23,7 @@ namespace ESSvr3_Tests
     /// begins behind it with the licensed connection state that check would give.
     /// </summary>
     [Collection("ES database")]
-    public class SchedulerTests
+    public partial class SchedulerTests
     {
         private const string Base = "dc=es,dc=test", Admin = "cn=admin,dc=es,dc=test", AdminPwd = "secret";
         private readonly EsDatabase m_db;

@@ -3904,6 +3904,23 @@ from ES_Acl a
 join ES_Tmp t on t.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
 ;
+-- ES_v_TmpAclUser_rf (cACMgr.CheckOpenAuth, cESM's fill and hidden fields): a user's grant rows on a template with their read
+-- and fill settings; CU is set where the grant lets him create or update.
+create or replace view ES_v_TmpAclUser_rf as
+select t.RtId, coalesce(ur.UserId, a.UserId) as UserId, a.AuthId, a.RoleId, a.R, a.C, a.U, greatest(coalesce(a.C, 0), coalesce(a.U, 0)) as CU,
+    a.ReadScope, a.SelfUpd, a.PartInProc, a.FillBySub, a.FillBySuper, a.ByFlds, a.ExpSpec, a.FillFlds, a.HiddenFlds
+from ES_Acl a
+join ES_Tmp t on t.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+;
+-- ES_v_QryAclUser (ESQryRepo: a query's rights, the users its reminders go to): a row for each right on a query granted to
+-- the user or to one of the user's roles.
+create or replace view ES_v_QryAclUser as
+select q.StdId, a.RoleId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.Export, a.Prt
+from ES_Acl a
+join ES_StdQry q on q.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+;
 -- ES_v_UserMenu (cMenuRepo, the users' menus): each template (ObjType 1) and query (ObjType 2) that a user is granted
 -- (ES_Acl, to the user or to one of the user's roles) under its class. ItmType: T with R, W (update) and C of the rights
 -- for a template, V for a query; Id: the template's RtId, the query's StdId. The code names no source for Level; NULL here.

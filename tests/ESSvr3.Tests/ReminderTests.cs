@@ -1,0 +1,63 @@
+using System;
+using CLDBCommon;
+using ES_Tests;
+using ESCore3;
+using Lorsario.Zenvaro.Core;
+using Xunit;
+
+namespace ESSvr3_Tests
+{
+    /// <summary>The scheduler's reminders and re-save (issue 17), behind the licence as the other TaskRunner tests.</summary>
+    public partial class SchedulerTests
+    {
+        /// <summary>A due query reminder queues, in ESSystem, a message for each user granted the query.</summary>
+        [Fact]
+        public void BehindTheLicenceAQueryReminderQueuesAMessageForEachGrantedUser()
+        {
+            ESUser u = m_db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_db.NewTemplate(m_db.As(u), ref table);
+            EsDatabase.Exec(m_db.Dba(), string.Format("insert into {1} (ExcelServerRcId, ExcelServerRtId, Item) values ('rq{0}', '{0}', 'Bolts')", t.RtId, table.Name));
+            CESTypeConnState st = m_db.App;
+            st.loginInfo.userId = 1;
+            ESDBTableRepo tables = new ESDBTableRepo();
+            tables.Connect(st);
+            ESDBTable dt = tables.GetAll(new CESType_FilterTable { dtNames = table.Name }, true).Item(table.Name);
+            cESQry q = new cESQry();
+            q.Name = m_db.Unique("qry");
+            q.No = q.Name;
+            q.Ds.DtId = dt.Id;
+            q.Ds.DtName = dt.Name;
+            foreach (ESDBField f in dt.Fields)
+                q.AddFld(new cESQryFld { FldId = f.Id, FldName = f.Name, BaseType = f.BaseType, RealName = f.RealName, DtId = dt.Id });
+            q.AutoRmd = true;
+            q.RmdByIm = true;
+            q.ImSpec = "<{vTmpName}>: <{vQryRowCnt}> <{vQryDataDetail}>";
+            Daily(q.Schedule);
+            ESQryRepo repo = new ESQryRepo();
+            repo.Connect(st, "", "");
+            Assert.True(repo.Save(ref q), repo.ErrDescription);
+            q.Acl.Add(new cBOAci { AuthBy = 1, UserId = u.Id, R = true });
+            cBO bo = q;
+            Assert.True(repo.UpdAcl(ref bo), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                q.TaskId, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+            Only(schNo);
+
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            int affected = 0;
+            string caseIds = "";
+            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+            IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(1, rs.get_fieldsInt("State"));
+            Assert.Equal(q.Name + ": succeeded.", rs.get_fieldsText("Msg"));
+            rs = sys.ExecQuery("select UserId, ImBody from ES_ImQ where TaskId = " + q.TaskId);
+            Assert.Equal(1, rs.rowCount);
+            Assert.Equal(u.Id, rs.get_fieldsInt("UserId"));
+            Assert.StartsWith(q.Name + ": 1", rs.get_fieldsText("ImBody"));
+            Assert.Contains("Bolts", rs.get_fieldsText("ImBody"));
+        }
+    }
+}
