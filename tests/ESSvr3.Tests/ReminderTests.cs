@@ -1,6 +1,7 @@
 using System;
 using CLDBCommon;
 using ES_Tests;
+using ESCore.BO.Admin;
 using ESCore3;
 using Lorsario.Zenvaro.Core;
 using Xunit;
@@ -58,6 +59,59 @@ namespace ESSvr3_Tests
             Assert.Equal(u.Id, rs.get_fieldsInt("UserId"));
             Assert.StartsWith(q.Name + ": 1", rs.get_fieldsText("ImBody"));
             Assert.Contains("Bolts", rs.get_fieldsText("ImBody"));
+        }
+
+        /// <summary>A due template reminder (triggered by its condition) queues a message for each user granted the template.</summary>
+        [Fact]
+        public void BehindTheLicenceATemplateReminderQueuesAMessageForEachGrantedUser()
+        {
+            ESUser u = m_db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_db.NewTemplate(m_db.As(u), ref table);
+            EsDatabase.Exec(m_db.Dba(), string.Format("insert into {1} (ExcelServerRcId, ExcelServerRtId, Item) values ('rr{0}', '{0}', 'Nuts')", t.RtId, table.Name));
+            CESTypeConnState st = m_db.App;
+            st.loginInfo.userId = 1;
+            cTmpRepo tr = new cTmpRepo();
+            tr.Connect(st, "", "");
+            t.Acl.Add(new cBOAci { AuthBy = 1, UserId = u.Id, R = true });
+            cBO bo = t;
+            Assert.True(tr.UpdAcl(ref bo), tr.ErrDescription);
+            // As the template designer saves a reminder (SaveTmpRmd): its task first, then the reminder.
+            cTmpRmd rmd = new cTmpRmd();
+            rmd.RmdName = m_db.Unique("rmd");
+            rmd.RtId = t.RtId;
+            rmd.TriggerType = 1;
+            rmd.Title = "<{vTmpName}>";
+            rmd.Body = "<{vTmpName}>: <{vQryRowCnt}> <{vQryDataDetail}>";
+            rmd.Task.TaskType = CESEnum_AutoTaskType.TmpRmd;
+            rmd.Task.Name = rmd.RmdName;
+            rmd.Task.Enable = true;
+            Daily(rmd.Task.Schedule);
+            ESAutoTaskRepo tasks = new ESAutoTaskRepo();
+            tasks.Connect(st);
+            Assert.True(tasks.Save(ref rmd.Task, true), tasks.ErrDescription);
+            rmd.TaskId = rmd.Task.Id;
+            cTmpRmdRepo repo = new cTmpRmdRepo();
+            repo.Connect(st);
+            Assert.True(repo.Save(ref rmd), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                rmd.TaskId, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+            Only(schNo);
+
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            int affected = 0;
+            string caseIds = "";
+            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+            IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(1, rs.get_fieldsInt("State"));
+            Assert.Equal(rmd.RmdName + ": succeeded.", rs.get_fieldsText("Msg"));
+            rs = sys.ExecQuery("select UserId, ImBody from ES_ImQ where TaskId = " + rmd.TaskId);
+            Assert.Equal(1, rs.rowCount);
+            Assert.Equal(u.Id, rs.get_fieldsInt("UserId"));
+            Assert.StartsWith(t.Name + ": 1", rs.get_fieldsText("ImBody"));
+            Assert.Contains("Nuts", rs.get_fieldsText("ImBody"));
         }
     }
 }
