@@ -113,5 +113,48 @@ namespace ESSvr3_Tests
             Assert.StartsWith(t.Name + ": 1", rs.get_fieldsText("ImBody"));
             Assert.Contains("Nuts", rs.get_fieldsText("ImBody"));
         }
+
+        /// <summary>Issue 4: a re-save task gets past the rights check (ES_v_TmpAclUser_rf) of its user (1) to cESM's case opening, which keeps
+        /// its working tables under names the code hides; that error is what the task records.</summary>
+        [Fact]
+        public void BehindTheLicenceTheResaveRecordsTheCaseOpeningError()
+        {
+            ESUser u = m_db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_db.NewTemplate(m_db.As(u), ref table);
+            string rcId = "rs" + t.RtId;
+            EsDatabase.Exec(m_db.Dba(), "update ES_TmpAdd set TmpFile = decode('d0cf11e0a1b11ae1', 'hex') where RtId = '" + t.RtId + "'");
+            EsDatabase.Exec(m_db.Dba(), string.Format("insert into ES_RepCase (RcId, RtId, State, FillDate) values ('{0}', '{1}', 1, localtimestamp)", rcId, t.RtId));
+            EsDatabase.Exec(m_db.Dba(), string.Format("insert into {2} (ExcelServerRcId, ExcelServerRtId, Item) values ('{0}', '{1}', 'Bolts')", rcId, t.RtId, table.Name));
+            CESTypeConnState st = m_db.App;
+            st.loginInfo.userId = 1;
+            cTmpRepo tr = new cTmpRepo();
+            tr.Connect(st, "", "");
+            t.Acl.Add(new cBOAci { AuthBy = 1, UserId = 1, R = true, U = true });
+            cBO bo = t;
+            Assert.True(tr.UpdAcl(ref bo), tr.ErrDescription);
+            ESResaveTaskRepo repo = new ESResaveTaskRepo();
+            repo.Connect(st, "", "");
+            ESResaveTask task = new ESResaveTask();
+            task.Name = m_db.Unique("resave");
+            task.Enable = true;
+            Daily(task.Schedule);
+            task.Steps.Add(new CESType_ResaveStep { RtId = t.RtId, StepNo = 1 });
+            Assert.True(repo.Save(ref task), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
+            Only(schNo);
+
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            int affected = 0;
+            string caseIds = "";
+            Assert.False(runner.ExecuteTask(ref affected, ref caseIds));
+            IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
+            Assert.Equal(2, rs.get_fieldsInt("State"));
+            Assert.Contains(task.Name + ": error:(-1)Error in ESWebBook.ReSave:ReSave-" + EsDatabase.AppDb + "-" + rcId + "-,"
+                + "Error in cESM.CaseOpen: Field 'rtid' not defined in table ''", rs.get_fieldsText("Msg"));
+        }
     }
 }
