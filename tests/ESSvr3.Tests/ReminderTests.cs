@@ -1,8 +1,11 @@
 using System;
+using System.Collections.Generic;
+using System.Reflection;
 using CLDBCommon;
 using ES_Tests;
 using ESCore.BO.Admin;
 using ESCore3;
+using ESSvr3;
 using Lorsario.Zenvaro.Core;
 using Xunit;
 
@@ -155,6 +158,56 @@ namespace ESSvr3_Tests
             Assert.Equal(2, rs.get_fieldsInt("State"));
             Assert.Contains(task.Name + ": error:(-1)Error in ESWebBook.ReSave:ReSave-" + EsDatabase.AppDb + "-" + rcId + "-,"
                 + "Error in cESM.CaseOpen: Field 'rtid' not defined in table ''", rs.get_fieldsText("Msg"));
+        }
+
+        /// <summary>SyncSystemId: a clock set back more than two hours since the last call is recorded as an offset in ESSystem's ES_SysId 3
+        /// (MaxId 1 for behind, MaxDate 1900-01-01 plus the hours); one set back by two hours or less changes nothing.</summary>
+        [Fact]
+        public void AClockSetBackMoreThanTwoHoursIsRecordedAsTheSystemIdOffset()
+        {
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            EsDatabase.Exec(sys, "insert into ES_SysId (IdName, MaxId) select 3, 0 where not exists (select 1 from ES_SysId where IdName = 3)");
+            EsDatabase.Exec(sys, "update ES_SysId set MaxId = 0, MaxDate = '1900-01-01' where IdName = 3");
+            SchedulerService s = new SchedulerService();
+            FieldInfo lastCall = typeof(SchedulerService).GetField("dh", BindingFlags.NonPublic | BindingFlags.Instance);
+            lastCall.SetValue(s, DateTime.Now.AddHours(1));
+            s.SyncSystemId();
+            IESRecordset rs = sys.ExecQuery("select MaxId, MaxDate from ES_SysId where IdName = 3");
+            Assert.Equal(0, rs.get_fieldsInt("MaxId"));
+            Assert.Equal(new DateTime(1900, 1, 1), rs.get_fieldsDate("MaxDate", DateTime.MinValue));
+
+            lastCall.SetValue(s, DateTime.Now.AddHours(5));
+            s.SyncSystemId();
+            rs = sys.ExecQuery("select MaxId, MaxDate from ES_SysId where IdName = 3");
+            Assert.Equal(1, rs.get_fieldsInt("MaxId"));
+            Assert.Equal(new DateTime(1900, 1, 1, 5, 0, 0), rs.get_fieldsDate("MaxDate", DateTime.MinValue));
+        }
+
+        /// <summary>The periodic tasks keep the session time-out they first read; GetTimeOut reads it afresh.</summary>
+        [Fact]
+        public void AChangedSessionTimeOutCountsOnceGetTimeOutReadsIt()
+        {
+            ESSysSettingRepo repo = new ESSysSettingRepo();
+            repo.Connect(m_db.Sys);
+            Dictionary<int, int> op = new Dictionary<int, int>();
+            for (int i = 1; i <= 6; i++) op.Add(i, 1);
+            Assert.True(repo.SaveSysOpInteval(op), repo.ErrDescription);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            EsDatabase.Exec(sys, "update ES_SysInfo set TimeOut = 0, TimeOutExceptionUsers = null where Id = 1");
+            ESUser u = m_db.NewUser("Pw-12345");
+            int idle = 7200000 + u.Id;
+            EsDatabase.Exec(sys, string.Format("insert into ES_SesLog (SesId, AppId, UserId, UserLogin, UserName, BeginTime, LastActTime) values "
+                + "({0}, {1}, {2}, '{3}', '{3}', localtimestamp - interval '2 hours', localtimestamp - interval '1 hour')", idle, EsDatabase.AppId, u.Id, u.Login));
+
+            SchedulerService s = new SchedulerService();
+            Assert.Equal(0, s.RunPeriodicTasks());
+            EsDatabase.Exec(sys, "update ES_SysInfo set TimeOut = 30 where Id = 1");
+            Assert.Equal(0, s.RunPeriodicTasks());
+            Assert.Equal(1, sys.ExecQuery("select 1 from ES_SesLog where SesId = " + idle).rowCount);
+            s.GetTimeOut();
+            Assert.Equal(1, s.RunPeriodicTasks());
+            Assert.Equal(idle.ToString(), s.DelSessions);
+            Assert.Equal(0, sys.ExecQuery("select 1 from ES_SesLog where SesId = " + idle).rowCount);
         }
     }
 }
