@@ -121,6 +121,9 @@ namespace ClESRule
                 {
                     t.Fields[f.Name] = new ExpField { Id = f.Id, Name = f.Name, DataType = (ESRuleDataType)(int)f.BaseType };
                 }
+                // The table's record id (a system field, not among its fields), which a query's statement selects as _rcId.
+                string rcId = DBPub.GetSysFldName(CESEnum_SysFld.sysRcId);
+                if (!t.Fields.ContainsKey(rcId)) t.Fields[rcId] = new ExpField { Name = rcId, DataType = ESRuleDataType.kDataTypeString };
                 m_dts[name] = t;
             }
             return true;

@@ -2352,7 +2352,7 @@ namespace ES_Pub_Functions
                     sql = "select * from dba_tab_columns where column_name=? and table_name=? and owner=(select name from sysobjects where id=CURRENT_SCHID and type$='SCH')";
                 }
                 else if (st.dbmsType == DBMSTypes.dtmsKingBase //人大金仓
-                         || DBMSTypes.dtmsOpenGauss == st.dbmsType)
+                         || DBMSTypes.dtmsOpenGauss == st.dbmsType || DBMSTypes.PostgreSQL == st.dbmsType)
                 {
                     sql = "SELECT * FROM information_schema.columns c WHERE table_schema=CURRENT_SCHEMA AND column_name=? AND table_name=?";
                 }

@@ -383,7 +383,7 @@ namespace EsWeb.Controllers
                 var qryRepo = new ESQryRepo(); qryRepo.Connect(McpSt(), "", "");
                 var qry = qryRepo.GetOne(qryName, true, 0, false);
                 if (qry == null) return McpResult.Err(111, McpResult.Text(111), eHint);
-                if (!HasMenuPerm(qry.ObjId.ToString(), "R")) return McpResult.Err(202, McpResult.Text(202), eHint);
+                if (!HasMenuPerm(qry.Id.ToString(), "V")) return McpResult.Err(202, McpResult.Text(202), eHint);
                 if (pageSize <= 0) pageSize = 50;
                 if (pageSize > 100) return McpResult.Err(108, McpResult.Text(108), eHint);
                 if (pageNo == 0) pageSize = 0;
