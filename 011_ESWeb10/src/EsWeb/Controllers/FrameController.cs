@@ -724,25 +724,6 @@ namespace EsWeb.Controllers
 			return "data:image/" + (ext == "ico" ? "x-icon" : ext) + ";base64," + Convert.ToBase64String(System.IO.File.ReadAllBytes(filename));
 		}
 
-		/// <summary>The objects of these types that the user may design (all when userId is 0), in the class classId (0: any).</summary>
-		private cBOs GetAllBOsForDesigner(int opType, int userId, int classId, params CESEnum_objType[] objType)
-		{
-			cBORepo repo = new cBORepo();
-			repo.Connect(st);
-			cBOs list = repo.GetAllForDesigner(new CESType_FilterObj
-			{
-				OpType = opType,
-				ObjTypes = string.Join(",", objType.Select(t => ((int)t).ToString())),
-				UserId = userId,
-				rtClassId = classId
-			});
-			if (list == null)
-			{
-				EchoError(repo);
-			}
-			return list;
-		}
-
 		private bool IsUnderAppRoot(string filename)
 		{
 			string root = Path.GetFullPath(Util.MapPath("~/")).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
