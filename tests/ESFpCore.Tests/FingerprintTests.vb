@@ -1,75 +1,70 @@
-Imports System.Threading
 Imports System.Windows.Forms
 Imports CoESFpDriverLib
 Imports Xunit
 
-' The dialogs run on their own STA thread, as under the calling program; the test presses fingers
-' on the reader stand-in and clicks the dialog's buttons.
+' The dialogs run on the test's thread, as on the calling program's UI thread; a timer on that thread
+' presses fingers on the reader stand-in and clicks the dialog's buttons, one step a tick.
 <Collection("fingerprint reader")>
 Public Class FingerprintTests
 
-    Private Shared Function RunDialog(work As Action) As Thread
-        Dim t As New Thread(Sub() work())
-        t.SetApartmentState(ApartmentState.STA)
+    ''' <summary>Runs the steps while the dialog that show opens is up; a step is done when it returns True.
+    ''' Steps still waiting after 20 s close the dialog, and the test fails with the step's number.</summary>
+    Private Shared Sub Drive(show As Action, ParamArray steps As Func(Of Boolean)())
+        Dim stepIndex = 0, ticks = 0, stuck As String = Nothing
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick,
+            Sub()
+                ticks += 1
+                If stepIndex < steps.Length AndAlso steps(stepIndex)() Then stepIndex += 1
+                If stepIndex < steps.Length AndAlso ticks > 400 Then
+                    t.Stop()
+                    stuck = "step " & stepIndex & " waited in vain"
+                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                        f.Close()
+                    Next
+                End If
+            End Sub
         t.Start()
-        Return t
-    End Function
-
-    Private Shared Function WaitForForm(name As String) As Form
-        For i As Integer = 1 To 200
-            For Each f As Form In Application.OpenForms
-                If f.Name = name AndAlso f.IsHandleCreated Then Return f
-            Next
-            Thread.Sleep(50)
-        Next
-        Dim open As String = ""
-        For Each f As Form In Application.OpenForms
-            open &= f.Name & "/" & f.Text & ";"
-            For Each c As Control In f.Controls
-                open &= c.Text & ";"
-            Next
-        Next
-        Throw New TimeoutException(name & " did not open; open: " & open)
-    End Function
-
-    Private Shared Sub WaitReading()
-        For i As Integer = 1 To 200
-            If ESFpDriverClass.Reading Then Return
-            Thread.Sleep(50)
-        Next
-        Throw New TimeoutException("no read started")
+        show()
+        t.Dispose()
+        Assert.Null(stuck)
+        Assert.Equal(steps.Length, stepIndex)
     End Sub
 
-    Private Shared Function Button(f As Form, name As String) As Button
-        Return DirectCast(f.Controls.Find(name, True)(0), Button)
+    Private Shared Function OpenForm(name As String) As Form
+        Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Name = name AndAlso f.IsHandleCreated)
     End Function
 
-    Private Shared Sub WaitEnabled(f As Form, name As String)
-        For i As Integer = 1 To 200
-            If CBool(f.Invoke(Function() Button(f, name).Enabled)) Then Return
-            Thread.Sleep(50)
-        Next
-        Throw New TimeoutException(name & " stayed disabled")
-    End Sub
+    Private Shared Function Control(name As String, ctl As String) As Control
+        Dim f = OpenForm(name)
+        Return If(f Is Nothing, Nothing, f.Controls.Find(ctl, True)(0))
+    End Function
 
-    Private Shared Sub Click(f As Form, name As String)
-        f.Invoke(Sub() Button(f, name).PerformClick())
-    End Sub
+    ''' <summary>Clicks the button once it is enabled.</summary>
+    Private Shared Function Click(name As String, button As String) As Func(Of Boolean)
+        Return Function()
+                   Dim b = TryCast(Control(name, button), Button)
+                   If b Is Nothing OrElse Not b.Enabled Then Return False
+                   b.PerformClick()
+                   Return True
+               End Function
+    End Function
+
+    Private Shared Function Press(ParamArray fingers As String()) As Func(Of Boolean)
+        Return Function()
+                   For Each finger In fingers
+                       ESFpDriverClass.Press(finger)
+                   Next
+                   Return True
+               End Function
+    End Function
 
     <Fact>
     Public Sub CapturedTemplateIsTheFingerPressedThreeTimes()
         Dim core As New Global.ESFpCore.EsFpCore()
         Dim ok As Boolean, main As String = Nothing, snd As String = Nothing
-        Dim t = RunDialog(Sub() ok = core.GatherFpTemplate("Enrol", "Press", main, snd))
-        Dim f = WaitForForm("frmGatherFpTmpl")
-        WaitEnabled(f, "cmdMain")
-        Click(f, "cmdMain")
-        For i As Integer = 1 To 3
-            ESFpDriverClass.Press("FINGER-A")
-        Next
-        WaitEnabled(f, "cmdOk")
-        Click(f, "cmdOk")
-        Assert.True(t.Join(10000))
+        Drive(Sub() ok = core.GatherFpTemplate("Enrol", "Press", main, snd),
+              Click("frmGatherFpTmpl", "cmdMain"), Press("FINGER-A", "FINGER-A", "FINGER-A"), Click("frmGatherFpTmpl", "cmdOk"))
         Assert.True(ok)
         Assert.Equal("FINGER-A", main.TrimEnd(ChrW(0)))
         Assert.Equal("", snd)
@@ -79,22 +74,16 @@ Public Class FingerprintTests
     Public Sub DifferingPressesGiveNoTemplate()
         Dim core As New Global.ESFpCore.EsFpCore()
         Dim ok As Boolean = True, main As String = Nothing, snd As String = Nothing
-        Dim t = RunDialog(Sub() ok = core.GatherFpTemplate("Enrol", "Press", main, snd))
-        Dim f = WaitForForm("frmGatherFpTmpl")
-        WaitEnabled(f, "cmdMain")
-        Click(f, "cmdMain")
-        ESFpDriverClass.Press("FINGER-A")
-        ESFpDriverClass.Press("FINGER-A")
-        ESFpDriverClass.Press("FINGER-B")
-        For i As Integer = 1 To 200
-            If CStr(f.Invoke(Function() f.Controls.Find("Label2", True)(0).Text)) = "采集指纹失败" Then Exit For
-            Thread.Sleep(50)
-        Next
-        WaitEnabled(f, "cmdMain")
-        Assert.Equal("采集指纹失败", CStr(f.Invoke(Function() f.Controls.Find("Label2", True)(0).Text)))
-        Assert.False(CBool(f.Invoke(Function() Button(f, "cmdOk").Enabled)))
-        Click(f, "cmdCancel")
-        Assert.True(t.Join(10000))
+        Dim okEnabled As Boolean = True
+        Drive(Sub() ok = core.GatherFpTemplate("Enrol", "Press", main, snd),
+              Click("frmGatherFpTmpl", "cmdMain"), Press("FINGER-A", "FINGER-A", "FINGER-B"),
+              Function()
+                  If Control("frmGatherFpTmpl", "Label2").Text <> "采集指纹失败" OrElse Not Control("frmGatherFpTmpl", "cmdMain").Enabled Then Return False
+                  okEnabled = Control("frmGatherFpTmpl", "cmdOk").Enabled
+                  Return True
+              End Function,
+              Click("frmGatherFpTmpl", "cmdCancel"))
+        Assert.False(okEnabled)
         Assert.False(ok)
         Assert.Equal("", main)
     End Sub
@@ -103,11 +92,8 @@ Public Class FingerprintTests
     Public Sub PressedFingerMatchesItsTemplateIndex()
         Dim core As New Global.ESFpCore.EsFpCore()
         Dim ok As Boolean, index As Integer = -1
-        Dim t = RunDialog(Sub() ok = core.GatherAndMatchFpFeatures("Match", "Press", "FINGER-A,FINGER-B,FINGER-C", index))
-        WaitForForm("frmGatherFp")
-        ESFpDriverClass.Press("FINGER-X")
-        ESFpDriverClass.Press("FINGER-B")
-        Assert.True(t.Join(10000))
+        Drive(Sub() ok = core.GatherAndMatchFpFeatures("Match", "Press", "FINGER-A,FINGER-B,FINGER-C", index),
+              Function() OpenForm("frmGatherFp") IsNot Nothing, Press("FINGER-X", "FINGER-B"))
         Assert.True(ok)
         Assert.Equal(1, index)
         Assert.Equal(1, core.matchedIndex())
@@ -117,11 +103,8 @@ Public Class FingerprintTests
     Public Sub CancelledMatchReturnsFalseAndNoIndex()
         Dim core As New Global.ESFpCore.EsFpCore()
         Dim ok As Boolean = True, index As Integer = 5
-        Dim t = RunDialog(Sub() ok = core.GatherAndMatchFpFeatures("Match", "Press", New String() {"FINGER-A"}, index))
-        Dim f = WaitForForm("frmGatherFp")
-        WaitReading()
-        Click(f, "cmdCancel")
-        Assert.True(t.Join(10000))
+        Drive(Sub() ok = core.GatherAndMatchFpFeatures("Match", "Press", New String() {"FINGER-A"}, index),
+              Function() OpenForm("frmGatherFp") IsNot Nothing AndAlso ESFpDriverClass.Reading, Click("frmGatherFp", "cmdCancel"))
         Assert.False(ok)
         Assert.Equal(-1, index)
     End Sub
