@@ -237,8 +237,9 @@ public class LoginForm : BaseForm
         aMsgInfoNew.UserInfo.Server = AppState.ConnectionState.server;
         aMsgInfoNew.UserInfo.Db = AppState.ConnectionState.db;
 
-        AppState.ImSocket.Send(aMsgInfoNew.ToXml());
+        // Cleared before sending, so that an answer arriving at once is not overwritten.
         loginResultVal = LoginState.notValid;
+        AppState.ImSocket.Send(aMsgInfoNew.ToXml());
         int i = 0;
         while (i < 10 && loginResultVal == LoginState.notValid)
         {
