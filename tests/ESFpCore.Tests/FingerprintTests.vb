@@ -8,7 +8,7 @@ Imports Xunit
 Public Class FingerprintTests
 
     ''' <summary>Runs the steps while the dialog that show opens is up; a step is done when it returns True.
-    ''' Steps still waiting after 20 s close the dialog, and the test fails with the step's number.</summary>
+    ''' After 20 s the dialog is closed and the test fails: with the step's number, or because the dialog stayed open.</summary>
     Private Shared Sub Drive(show As Action, ParamArray steps As Func(Of Boolean)())
         Dim stepIndex = 0, ticks = 0, stuck As String = Nothing
         Dim t As New Timer With {.Interval = 50}
@@ -16,9 +16,9 @@ Public Class FingerprintTests
             Sub()
                 ticks += 1
                 If stepIndex < steps.Length AndAlso steps(stepIndex)() Then stepIndex += 1
-                If stepIndex < steps.Length AndAlso ticks > 400 Then
+                If ticks > 400 Then
                     t.Stop()
-                    stuck = "step " & stepIndex & " waited in vain"
+                    stuck = If(stepIndex < steps.Length, "step " & stepIndex & " waited in vain", "the dialog stayed open after the last step")
                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                         f.Close()
                     Next

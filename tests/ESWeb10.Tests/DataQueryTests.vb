@@ -93,7 +93,7 @@ Public Class DataQueryTests
     Public Sub ACallerNotInTheServiceConfigurationIsRefused()
         Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
             "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>nobody</User><Password>x</Password></MySoapHeader></soap:Header>" &
-            "<soap:Body><GetToDoList xmlns=""http://www.dormero.com/""><db>ES_Tests_App</db><queryParams></queryParams><outerFields></outerFields><orderBy></orderBy></GetToDoList></soap:Body></soap:Envelope>"
+            "<soap:Body><GetToDoList xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db><queryParams></queryParams><outerFields></outerFields><orderBy></orderBy></GetToDoList></soap:Body></soap:Envelope>"
         Using c = m_site.Client()
             Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
             req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")

@@ -104,9 +104,7 @@ namespace EsWeb.Tests
             ESQryRepo repo = new ESQryRepo();
             repo.Connect(m_site.AdminSt(), "", "");
             q.Acl.Add(new cBOAci { AuthBy = 1, UserId = granted.Id, R = true });
-            // The grant is written; the result isn't asserted: on PostgreSQL BOSet's delete of the old grant rows names
-            // the views (ES_v_Acl, ES_v_BO) and fails, and with no design rights left to insert that error is returned.
-            repo.UpdateAcl(ref q);
+            Assert.True(repo.UpdateAcl(ref q), repo.ErrDescription);
 
             JObject r = Mcp(granted, "GetQryData", new { qryName = name, pageNo = 1 });
             Assert.True((int?)r["errcode"] == 0, r.ToString());

@@ -105,10 +105,6 @@ namespace ObmeNix.Controllers
             return default(CESTypeConnState);
         }
 
-        /// <summary>
-        /// 当页面不需要Login再次登录， 仅获取已登录的Conn
-        /// </summary>
-        /// <returns></returns>
         /// <summary>The current connection state under the name 019's controllers call.</summary>
         protected CESTypeConnState CurrentEsConnState()
         {
@@ -120,6 +116,10 @@ namespace ObmeNix.Controllers
             return thisConn.m_stateForEsCore3.loginInfo.isAdmin;
         }
 
+        /// <summary>
+        /// 当页面不需要Login再次登录， 仅获取已登录的Conn
+        /// </summary>
+        /// <returns></returns>
         protected CESTypeConnState CurrentConnState()
         {
             try

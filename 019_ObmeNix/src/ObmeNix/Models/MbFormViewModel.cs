@@ -47,7 +47,7 @@ namespace ObmeNix.Models
         }
         private void _Init()
         {
-            // Scenario layout none falls back to the application-wide default layout.
+            // Scenario layout inherit falls back to the application-wide default layout.
             m_oProp.ScenarioShowType = m_oScenario.ShowType;
             m_oProp.ScenarioLayout = m_oScenario.Layout;
             if (m_oProp.ScenarioLayout == Enum_ScenarioLayout.inherit)

@@ -607,7 +607,7 @@ namespace EsWeb.Models
         /// <summary>The rows of a cross table's statistics as a DataTable, each field's column captioned with its alias or name.</summary>
         public static DataTable ToDataTable_Cross(IESRecordset rs, ESRtTable tab)
         {
-            var dt = rs.ToDataTable(GetLinkFldNames(tab.Fields));
+            var dt = rs.ToDataTable();
             foreach (DataColumn col in dt.Columns)
             {
                 var f = FieldOfColumn(tab, col.ColumnName);
@@ -680,31 +680,13 @@ namespace EsWeb.Models
         }
 
         /// <summary>
-        /// As ToDataTable; with treeFlds (the group columns in their order, "F1,F2") the rows become the tree of their
-        /// distinct values (k the path of values joined by "/", v the value, fk the parent's k).
+        /// As ToDataTable; with treeFlds (the group columns in their order, "F1,F2") only those columns, as MakeTree() reads them.
         /// </summary>
         public static DataTable ToDataTable(this IESRecordset rs, IEnumerable<string> linkFlds, string treeFlds)
         {
             var dt = rs.ToDataTable(linkFlds);
             if (string.IsNullOrEmpty(treeFlds)) return dt;
-            var cols = treeFlds.Split(',').Where(c => dt.Columns.Contains(c)).ToList();
-            var tree = new DataTable();
-            tree.Columns.Add("k");
-            tree.Columns.Add("v");
-            tree.Columns.Add("fk");
-            var seen = new HashSet<string>();
-            foreach (DataRow r in dt.Rows)
-            {
-                string parent = "";
-                foreach (var c in cols)
-                {
-                    string v = Convert.ToString(r[c]);
-                    string k = parent == "" ? v : parent + "/" + v;
-                    if (seen.Add(k)) tree.Rows.Add(k, v, parent);
-                    parent = k;
-                }
-            }
-            return tree;
+            return dt.DefaultView.ToTable(false, treeFlds.Split(',').Where(dt.Columns.Contains).ToArray());
         }
 
         /// <summary>As AppendLinks of a form's table, for the list fields fldIds of a standard list (columns "F12", or by the field's name).</summary>
@@ -870,20 +852,18 @@ namespace EsWeb.Models
                 Parent = dt.Columns.Contains(parent) ? Convert.ToString(r[parent]) : "",
                 Children = new List<StdTreeItemParam>()
             }).ToList();
-            var byId = nodes.GroupBy(x => x.Id).ToDictionary(g => g.Key, g => g.First());
-            var roots = new List<StdTreeItemParam>();
-            foreach (var n in nodes)
-            {
-                if (!string.IsNullOrEmpty(n.Parent) && n.Parent != n.Id && byId.TryGetValue(n.Parent, out var p)) p.Children.Add(n);
-                else roots.Add(n);
-            }
-            return roots;
+            return Link(nodes);
         }
 
         /// <summary>A tree standard's value set as its tree of items (Id = Key, Name = Val, Parent = Fkey).</summary>
         public static List<StdTreeItemParam> MakeTree(ES.ESStdValSet valSet)
         {
-            var nodes = valSet.Select(v => new StdTreeItemParam { Id = v.Key, Name = v.Val, Parent = v.Fkey, Children = new List<StdTreeItemParam>() }).ToList();
+            return Link(valSet.Select(v => new StdTreeItemParam { Id = v.Key, Name = v.Val, Parent = v.Fkey, Children = new List<StdTreeItemParam>() }).ToList());
+        }
+
+        /// <summary>Each node under its parent; a node whose parent is absent (or itself) is a root.</summary>
+        static List<StdTreeItemParam> Link(List<StdTreeItemParam> nodes)
+        {
             var byId = nodes.GroupBy(x => x.Id).ToDictionary(g => g.Key, g => g.First());
             var roots = new List<StdTreeItemParam>();
             foreach (var n in nodes)
