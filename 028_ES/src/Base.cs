@@ -182,14 +182,14 @@ public class CESError
     {
         this.errDescription += errMsg;
     }
-    /// <summary>Takes on the error an operation left and raises it; does nothing when the operation succeeded.</summary>
-    public void CheckExecIsOk(BribeNex.ESBaseObj obj, string location = "") { CheckExecIsOk(obj.ErrInfo, location); }
-    public void CheckExecIsOk(CESError err, string location = "") { if (err != null && err.ErrNumber != 0) CheckExecIsOk(err.ErrNumber, err.ErrDescription); }
-    public void CheckExecIsOk(int errNumber, string errDescription, string location = "")
+    /// <summary>Takes on the error an operation left; false when there was one.</summary>
+    public bool CheckExecIsOk(BribeNex.ESBaseObj obj, string location = "") { return CheckExecIsOk(obj.ErrInfo, location); }
+    public bool CheckExecIsOk(CESError err, string location = "") { return err == null || CheckExecIsOk(err.ErrNumber, err.ErrDescription, location); }
+    public bool CheckExecIsOk(int errNumber, string errDescription, string location = "")
     {
-        if (errNumber == 0) return;
-        SetError(errNumber, errDescription);
-        throw new ESCustomedException(errDescription);
+        if (errNumber == 0) return true;
+        SetError(errNumber, errDescription, location);
+        return false;
     }
 }
 /// <summary>

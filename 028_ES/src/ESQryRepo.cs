@@ -1074,16 +1074,17 @@ public class ESQryRepo : cBORepo
             EndTrans(b);
         }
     }
-    /// <summary>
-    /// rstx, hiddenFldNames
-    /// </summary>
-    /// <returns></returns>
     /// <summary>The query's data, for callers that do not read the hidden columns.</summary>
     public CLDBCommon.IESRecordset GetData(cESQry x, ref int totalRowCount)
     {
         string hiddenCols = "";
         return GetData(x, ref totalRowCount, ref hiddenCols);
     }
+
+    /// <summary>
+    /// rstx, hiddenFldNames
+    /// </summary>
+    /// <returns></returns>
 
     public CLDBCommon.IESRecordset GetData(cESQry x,
         ref int totalRowCount, ref string hiddenCols,

@@ -206,6 +206,13 @@ public partial class cProcInstRepo : BOSet1
     }
 
 
+    /// <summary>The schedule without the started-by-self flag.</summary>
+    public bool GetSchedule(string wiId, ref string stateSpec, ref string startWiId, ref Dictionary<string, string> linkDesc)
+    {
+        bool showSelf = false;
+        return GetSchedule(wiId, ref stateSpec, ref startWiId, ref linkDesc, ref showSelf);
+    }
+
     /// <summary>
     /// 显示流程图
     /// </summary>
@@ -213,11 +220,6 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="stateSpec"> TId:WiId:State:State1[,...] </param>
     /// <param name="linkDesc">链接描述  {前WiId}:{后WiId}=描述</param>
     /// <param name="showSelf">显示自已发起</param>
-    public bool GetSchedule(string wiId, ref string stateSpec, ref string startWiId, ref Dictionary<string, string> linkDesc)
-    {
-        bool showSelf = false;
-        return GetSchedule(wiId, ref stateSpec, ref startWiId, ref linkDesc, ref showSelf);
-    }
 
     public bool GetSchedule(string wiId, ref string stateSpec, ref string startWiId, ref Dictionary<string, string> linkDesc, ref bool showSelf)
     {

@@ -347,9 +347,9 @@ public class ESHome : BOItem
     {
         if (addType == "Link" && string.IsNullOrEmpty(fileSizeLimit)) fileSizeLimit = AttLimit;
         if (string.IsNullOrEmpty(fileSizeLimit)) return true;
-        string s = fileSizeLimit.Trim().ToUpper();
+        string s = fileSizeLimit.Trim().ToUpper().TrimEnd('B');
         double unit = s.EndsWith("K") ? 1024 : s.EndsWith("M") ? 1024 * 1024 : 1;
-        double limit = double.Parse(s.TrimEnd('K', 'M', 'B')) * unit;
+        double limit = double.Parse(s.TrimEnd('K', 'M')) * unit;
         if (fileSize <= limit) return true;
         SetErr(ResourceExternal.ErrMsg(55604, new string[] { fileSizeLimit }), CESEnum_ErrType.Customed, "");
         return false;

@@ -574,12 +574,12 @@ select a.*, j1.DeptId, j1.UserName, cast(null as varchar) as LoginTypeDesc, cast
 from ES_LoginLog a
 left join ES_User j1 on j1.userid = a.userid
 ;
--- ES_v_Notice: each notice with its application's database.
 -- ES_v_LogBkPlan: the code names no source for LastTime; NULL here.
 create or replace view ES_v_LogBkPlan as
 select a.*, cast(null as timestamp) as LastTime
 from ES_LogBkPlan a
 ;
+-- ES_v_Notice: each notice with its application's database.
 create or replace view ES_v_Notice as
 select a.*, j1.Db
 from ES_Notice a
