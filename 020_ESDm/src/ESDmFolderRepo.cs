@@ -208,7 +208,7 @@ public class ESDmFolderRepo: BOSet
 		if (this.MainTable.RecordNum == 0)
 		{
 			// Unlike the lookup by ID, a missing path sets error 20011.
-			this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1034", "文件夹{0}不存在"), new string[] { pathName }), 20011);
+			this.SetErr(string.Format(ResourceExternal.LoadResString("R1034", "文件夹{0}不存在"), new string[] { pathName }), 20011);
 			return null;
 		}
 		ESDmFolder c = this.GetBOObj_(0);
@@ -721,7 +721,7 @@ public class ESDmFolderRepo: BOSet
 				// an error and returns false.
 				if (!rds.eof)
 				{
-					this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1006", "文件夹{0}已经存在"), new string[] { x.FolderName }));
+					this.SetErr(string.Format(ResourceExternal.LoadResString("R1006", "文件夹{0}已经存在"), new string[] { x.FolderName }));
 					return false;
 				}
 			}
@@ -833,13 +833,13 @@ public class ESDmFolderRepo: BOSet
 			if (!isParentLog)
 			{
 				log = new ESDmLog(ResourceExternal.LoadResString("R1041", "删除文件夹"), "", f.FolderId, CESENUM_DMLOG_OBJTYPE.kObjIsFolder, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete,
-					ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1042", "删除文件夹{0}({1})"), new string[] { f.FolderName, f.PathName }), f.RepositoryId, f.PathId, "", 0);
+					string.Format(ResourceExternal.LoadResString("R1042", "删除文件夹{0}({1})"), new string[] { f.FolderName, f.PathName }), f.RepositoryId, f.PathId, "", 0);
 			}
 
 			foreach (ESDmDoc d in delDocs)
 			{
 				log.DetailList.Add(d.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, CESENUM_DMLOG_OPTYPE.kDmLogOpDelete,
-					ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1031", "删除文档:{0}({1})/{2}/{3}"), new string[] { d.DocName, d.FilenameUser, d.Version, d.PathName }), d.RepositoryId, d.PathId, "", d.Revision);
+					string.Format(ResourceExternal.LoadResString("R1031", "删除文档:{0}({1})/{2}/{3}"), new string[] { d.DocName, d.FilenameUser, d.Version, d.PathName }), d.RepositoryId, d.PathId, "", d.Revision);
 
 				//删除物理文件
 				docRep.deleteFile(d.RepositoryId, d.RelativePhyPath);
@@ -877,7 +877,7 @@ public class ESDmFolderRepo: BOSet
 		}
 		if (!auth.d)
 		{
-			this.SetErr(ResourceExternal.ErrMsg(ResourceExternal.LoadResString("R1035","您没有权限删除该文件夹"), new string[] { folderName }));
+			this.SetErr(string.Format(ResourceExternal.LoadResString("R1035","您没有权限删除该文件夹"), new string[] { folderName }));
 			return false;
 		}
 		return true;

@@ -14,27 +14,23 @@ namespace ESSms
         public int ErrNumber { get; private set; }
         public string ErrDesc { get; private set; } = "";
 
-        private bool m_open;
-
         public bool Init()
         {
-            m_open = false;
             return Fail();
         }
 
         public bool SendMsgToCom(string mobile, string text)
         {
-            return m_open || Fail();
+            return Fail();
         }
 
         public bool RecvMsg(ref string result)
         {
-            return m_open || Fail();
+            return Fail();
         }
 
         public void Terminate()
         {
-            m_open = false;
         }
 
         private bool Fail()

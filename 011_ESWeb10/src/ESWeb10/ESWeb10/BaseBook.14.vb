@@ -25,7 +25,7 @@ Partial Public Class BaseBook
         If xlRngMerge IsNot Nothing Then
             xlRngMerge.getRngInfo(mr1, mc1, mr2, mc2, -1)
         End If
-        If flag = CESEnum_TabStyle.byRow Then
+        If flag = CESEnum_TabStyle.DetailH Then
             Dim nLastVal As String = "", nLastVal0 As String = "", stR1 As Long, stR2 As Long
             stR2 = nR1 : stR1 = nR1
             Dim r = nR1
@@ -213,7 +213,7 @@ eh:
                 ' reports row 12. DetailV shifts the column instead, and Matrix shifts both.
                 rn = rs.fields(0, 1) - 1
                 If t.Style = CESEnum_TabStyle.Matrix Then cn = rs.fields(1, 1) - 1
-                If t.Style = CESEnum_TabStyle.byRow Then
+                If t.Style = CESEnum_TabStyle.DetailH Then
                     nR1 = fld.rng.r1 + rn
                 ElseIf t.Style = CESEnum_TabStyle.DetailV Then
                     nC1 = fld.rng.c1 + rn
@@ -345,7 +345,7 @@ eh:
     Friend Sub Rule_clearFlds(ByRef hFldCleared As System.Collections.Generic.Dictionary(Of String, Integer), ByRef t As xlTable, clearFlds As String,
                               Optional ByVal fillOp As Enum_RuleFillOp = Enum_RuleFillOp.esFillOpSetVal, Optional ByVal hasMatchRng As Boolean = False,
                               Optional ByRef rngLimit As xlRng = Nothing,
-                              Optional startRn As Integer = 1, Optional rcFlag As CESEnum_TabStyle = CESEnum_TabStyle.byRow,
+                              Optional startRn As Integer = 1, Optional rcFlag As CESEnum_TabStyle = CESEnum_TabStyle.DetailH,
                               Optional withDD As Boolean = False, Optional lockFlds As String = "")
         If Len(clearFlds) = 0 Then Return
 
@@ -364,7 +364,7 @@ eh:
             Dim xlRng As xlRng = fld.rng.clone
             If t.Style <> CESEnum_TabStyle.text Then
                 If hasMatchRng Then
-                    If t.Style = CESEnum_TabStyle.byRow Then
+                    If t.Style = CESEnum_TabStyle.DetailH Then
                         ' The range is clipped to its overlap with rngLimit. Example: rows 5–20
                         ' limited to 8–12 gives 8–12. With no overlap r1 > r2, and nothing is
                         ' cleared.
@@ -377,7 +377,7 @@ eh:
                     End If
                 ElseIf startRn > 1 AndAlso Not fillOp = Enum_RuleFillOp.DeleteValue And Not fillOp = Enum_RuleFillOp.ClearFields Then
                     ' And binds tighter than Or: DetailH tables, or Matrix tables inserting rows.
-                    If t.Style = CESEnum_TabStyle.byRow Or t.Style = CESEnum_TabStyle.Matrix And rcFlag = CESEnum_TabStyle.DetailH Then
+                    If t.Style = CESEnum_TabStyle.DetailH Or t.Style = CESEnum_TabStyle.Matrix And rcFlag = CESEnum_TabStyle.DetailH Then
                         ' On insertion only the start moves. Example: startRn = 4 and r1 = 5 gives
                         ' r1 = 8, with r2 unchanged.
                         xlRng.r1 += startRn - 1
@@ -403,7 +403,7 @@ eh:
         Dim fld As xlField = t.item(clearFlds)
         Dim c1, c2, r1, r2 As Integer
         If t.Style <> CESEnum_TabStyle.text And hasMatchRng Then
-            If t.Style = CESEnum_TabStyle.byRow Then
+            If t.Style = CESEnum_TabStyle.DetailH Then
                 ' The limit is turned into 1-based positions within the field. Example: field r1 =
                 ' 10 and limit rows 12–14 give rn 3 to 5.
                 r1 = Math.Max(fld.rng.r1, rngLimit.r1) - fld.rng.r1 + 1 : r2 = Math.Min(fld.rng.r2, rngLimit.r2) - fld.rng.r1 + 1

@@ -72,6 +72,9 @@ namespace EsWeb.Controllers
         protected CESTypeConnState st
         { get { return (thisConn != null ? thisConn.m_stateForEsCore3 : new CESTypeConnState()); } }
 
+        /// <summary>The file on the server of a site-relative url ("/upload/a.png").</summary>
+        protected string UrlToServerFilePath(string url) { return Util.MapPath("~/" + url.TrimStart('/')); }
+
         protected string WorkDir
         { get { return st.loginInfo.workDir; } }
 

@@ -158,7 +158,7 @@ namespace EsWeb.Controllers
             }
 
 
-            return Api(new { fileName, file.FileName });
+            return Api(new zs<string, string>(fileName, file.FileName));
         }
         /// <summary>
         /// 获取文件的图标

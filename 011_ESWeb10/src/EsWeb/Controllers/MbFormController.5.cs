@@ -590,7 +590,7 @@ namespace EsWeb.Controllers
 					{
 						src = "/" + src;
 					}
-					sPath = Util.MapPath("~/" + src.TrimStart('/'));
+					sPath = UrlToServerFilePath(src);
 				}
 
 				if (string.IsNullOrEmpty(sPath))

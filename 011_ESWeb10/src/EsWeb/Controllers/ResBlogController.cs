@@ -113,7 +113,7 @@ namespace EsWeb.Controllers
             }
                  
             blog.Img = !string.IsNullOrWhiteSpace(Img)
-                    ? Util.MapPath("~/" + Img.TrimStart('/'))
+                    ? UrlToServerFilePath(Img)
                     : ""; 
             
             blog.OrdNum = ConvertHelper.ToInt32(Request["OrdNum"]);
