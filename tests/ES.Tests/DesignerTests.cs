@@ -19,16 +19,19 @@ namespace ES_Tests
             this.db = db;
         }
 
-        private static void AddTask(IDBAccessor dba, string rtId, int pId, CESEnum_wfTaskType type, string name, bool deleted = false)
+        /// <summary>A workflow step of rtId's process pId, as the designer saves one; its TId.</summary>
+        internal static int AddTask(IDBAccessor dba, string rtId, int pId, CESEnum_wfTaskType type, string name, bool deleted = false)
         {
+            int tId = DBHelper.GetSysId(dba, CESEnum_SysId.SysIdTId);
             cESParams v = new cESParams();
-            v.SetInt(0, "TId", DBHelper.GetSysId(dba, CESEnum_SysId.SysIdTId));
+            v.SetInt(0, "TId", tId);
             v.SetText(1, "RtId", rtId);
             v.SetInt(2, "PId", pId);
             v.SetInt(3, "TType", (int)type);
             v.SetText(4, "TName", name);
             v.SetInt(5, "DelFlag", deleted ? 1 : 0);
             Assert.True(dba.InsertTable("ES_WfTask", v), dba.errDescription);
+            return tId;
         }
 
         [Fact]

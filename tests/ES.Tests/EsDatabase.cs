@@ -61,6 +61,18 @@ namespace ES_Tests
             dba.CommitTrans();
         }
 
+        /// <summary>A daily schedule from now for a year, as the task pages save one.</summary>
+        public static void Daily(ESSchedule sche)
+        {
+            sche.Cycle = CESEnum_TimeUnit.tuDay;
+            sche.StartTime = DateTime.Now;
+            sche.EndTime = DateTime.Now.AddYears(1);
+            sche.Wks = "1111111";
+            sche.Months = "";
+            sche.TimesOneDay = 1;
+            sche.Interval = 1;
+        }
+
         /// <summary>A name no earlier run of this fixture used.</summary>
         public string Unique(string prefix)
         {

@@ -1,11 +1,9 @@
-using System;
 using System.Diagnostics;
 using System.IO;
-using System.Net.Sockets;
-using System.Threading;
 using CLDBCommon;
 using Novell.Directory.Ldap;
 using Xunit;
+using static ES_Tests.Slapd;
 
 namespace ES_Tests
 {
@@ -16,7 +14,6 @@ namespace ES_Tests
     [Collection("ES database")]
     public class LdapSyncTests
     {
-        private const string Base = "dc=es,dc=test", Admin = "cn=admin,dc=es,dc=test", AdminPwd = "secret";
         private readonly EsDatabase db;
 
         public LdapSyncTests(EsDatabase db)
@@ -28,11 +25,7 @@ namespace ES_Tests
         public void DirectoryUsersAreFoundByTheHomesSettingsAndImportedAsLdapUsers()
         {
             string dir = Path.Combine(Path.GetTempPath(), db.Unique("slapd"));
-            TcpListener free = new TcpListener(System.Net.IPAddress.Loopback, 0);
-            free.Start();
-            int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
-            free.Stop();
-            Process slapd = StartSlapd(dir, port);
+            Process slapd = Slapd.Start(dir, out int port);
             try
             {
                 string zhang = db.Unique("zhang"), li = db.Unique("li");
@@ -64,13 +57,7 @@ namespace ES_Tests
                 // The user manager's settings page saves the task with its schedule.
                 ESSyncLdap task = sync.GetOne();
                 task.HasSche = true;
-                task.Schedule.Cycle = CESEnum_TimeUnit.tuDay;
-                task.Schedule.StartTime = DateTime.Now;
-                task.Schedule.EndTime = DateTime.Now.AddYears(1);
-                task.Schedule.Wks = "1111111";
-                task.Schedule.Months = "";
-                task.Schedule.TimesOneDay = 1;
-                task.Schedule.Interval = 1;
+                EsDatabase.Daily(task.Schedule);
                 Assert.True(sync.Save(ref task), sync.ErrDescription);
                 Assert.NotEqual(0, sync.GetOne().Id);
                 Assert.True(sync.LdapTimingSync(task.Id, ref task), sync.ErrDescription);
@@ -90,50 +77,6 @@ namespace ES_Tests
                 slapd.WaitForExit(5000);
                 EsDatabase.Exec(db.Dba(), "update ES_HomeInfo set LdEnable = 0, LdHost = null");
             }
-        }
-
-        private static LdapEntry Entry(string dn, string classes, params string[] values)
-        {
-            LdapAttributeSet set = new LdapAttributeSet();
-            set.Add(new LdapAttribute("objectClass", classes.Split(',')));
-            foreach (string v in values)
-            {
-                int i = v.IndexOf('=');
-                set.Add(new LdapAttribute(v.Substring(0, i), v.Substring(i + 1)));
-            }
-            return new LdapEntry(dn, set);
-        }
-
-        /// <summary>slapd in the foreground with a directory of its own under dir, listening on 127.0.0.1:port.</summary>
-        private static Process StartSlapd(string dir, int port)
-        {
-            Directory.CreateDirectory(Path.Combine(dir, "db"));
-            string conf = Path.Combine(dir, "slapd.conf");
-            File.WriteAllText(conf, string.Join("\n",
-                "include /etc/ldap/schema/core.schema",
-                "include /etc/ldap/schema/cosine.schema",
-                "include /etc/ldap/schema/inetorgperson.schema",
-                "modulepath /usr/lib/ldap",
-                "moduleload back_mdb",
-                "database mdb",
-                "suffix \"" + Base + "\"",
-                "rootdn \"" + Admin + "\"",
-                "rootpw " + AdminPwd,
-                "directory " + Path.Combine(dir, "db"), ""));
-            Process p = Process.Start(new ProcessStartInfo("/usr/sbin/slapd", "-d 0 -f " + conf + " -h ldap://127.0.0.1:" + port + "/")
-            { UseShellExecute = false });
-            for (int i = 0; i < 100; i++)
-            {
-                try
-                {
-                    using (new TcpClient("127.0.0.1", port)) return p;
-                }
-                catch (SocketException)
-                {
-                    Thread.Sleep(100);
-                }
-            }
-            throw new Exception("slapd did not start on port " + port);
         }
     }
 }

@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using CLDBCommon;
 using CommonLib;
-using ES_Pub_Functions;
 using Xunit;
 
 namespace ES_Tests
@@ -21,28 +20,15 @@ namespace ES_Tests
             this.db = db;
         }
 
-        private int AddTask(IDBAccessor dba, string rtId, string name, bool deleted = false)
-        {
-            int tId = DBHelper.GetSysId(dba, CESEnum_SysId.SysIdTId);
-            cESParams v = new cESParams();
-            v.SetInt(0, "TId", tId);
-            v.SetText(1, "RtId", rtId);
-            v.SetInt(2, "TType", (int)CESEnum_wfTaskType.normalTask);
-            v.SetText(3, "TName", name);
-            v.SetInt(4, "DelFlag", deleted ? 1 : 0);
-            Assert.True(dba.InsertTable("ES_WfTask", v), dba.errDescription);
-            return tId;
-        }
-
         [Fact]
         public void TheWorkflowsStepsAreListedWithoutTheDeletedOnes()
         {
             IDBAccessor dba = db.Dba();
             string rtId = db.Unique("rt");
-            AddTask(dba, rtId, "Review");
-            AddTask(dba, rtId, "Approve");
-            AddTask(dba, rtId, "Old", true);
-            AddTask(dba, db.Unique("rt"), "Elsewhere");
+            DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Review");
+            DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Approve");
+            DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Old", true);
+            DesignerTests.AddTask(dba, db.Unique("rt"), 0, CESEnum_wfTaskType.normalTask, "Elsewhere");
             dba.CommitTrans();
 
             cWorkflowRepo repo = new cWorkflowRepo();
@@ -57,7 +43,7 @@ namespace ES_Tests
         public void ACasesPrintsAreLoggedAtTheirStepAndDeletedById()
         {
             IDBAccessor dba = db.Dba();
-            int review = AddTask(dba, db.Unique("rt"), "Review");
+            int review = DesignerTests.AddTask(dba, db.Unique("rt"), 0, CESEnum_wfTaskType.normalTask, "Review");
             dba.CommitTrans();
             string rcId = db.Unique("rc");
 

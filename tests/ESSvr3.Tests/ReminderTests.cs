@@ -37,7 +37,7 @@ namespace ESSvr3_Tests
             q.AutoRmd = true;
             q.RmdByIm = true;
             q.ImSpec = "<{vTmpName}>: <{vQryRowCnt}> <{vQryDataDetail}>";
-            Daily(q.Schedule);
+            EsDatabase.Daily(q.Schedule);
             ESQryRepo repo = new ESQryRepo();
             repo.Connect(st, "", "");
             Assert.True(repo.Save(ref q), repo.ErrDescription);
@@ -45,15 +45,9 @@ namespace ESSvr3_Tests
             cBO bo = q;
             Assert.True(repo.UpdAcl(ref bo), repo.ErrDescription);
             IDBAccessor sys = m_db.Dba("ESSystem");
-            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                q.TaskId, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-            Only(schNo);
+            int schNo = Only(q.TaskId);
 
-            TaskRunner runner = Licensed();
-            Assert.Equal(1, runner.LoadTask(true));
-            int affected = 0;
-            string caseIds = "";
-            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+            RunLicensed();
             IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
             Assert.Equal(1, rs.get_fieldsInt("State"));
             Assert.Equal(q.Name + ": succeeded.", rs.get_fieldsText("Msg"));
@@ -89,7 +83,7 @@ namespace ESSvr3_Tests
             rmd.Task.TaskType = CESEnum_AutoTaskType.TmpRmd;
             rmd.Task.Name = rmd.RmdName;
             rmd.Task.Enable = true;
-            Daily(rmd.Task.Schedule);
+            EsDatabase.Daily(rmd.Task.Schedule);
             ESAutoTaskRepo tasks = new ESAutoTaskRepo();
             tasks.Connect(st);
             Assert.True(tasks.Save(ref rmd.Task, true), tasks.ErrDescription);
@@ -98,15 +92,9 @@ namespace ESSvr3_Tests
             repo.Connect(st);
             Assert.True(repo.Save(ref rmd), repo.ErrDescription);
             IDBAccessor sys = m_db.Dba("ESSystem");
-            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                rmd.TaskId, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-            Only(schNo);
+            int schNo = Only(rmd.TaskId);
 
-            TaskRunner runner = Licensed();
-            Assert.Equal(1, runner.LoadTask(true));
-            int affected = 0;
-            string caseIds = "";
-            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+            RunLicensed();
             IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
             Assert.Equal(1, rs.get_fieldsInt("State"));
             Assert.Equal(rmd.RmdName + ": succeeded.", rs.get_fieldsText("Msg"));
@@ -141,13 +129,11 @@ namespace ESSvr3_Tests
             ESResaveTask task = new ESResaveTask();
             task.Name = m_db.Unique("resave");
             task.Enable = true;
-            Daily(task.Schedule);
+            EsDatabase.Daily(task.Schedule);
             task.Steps.Add(new CESType_ResaveStep { RtId = t.RtId, StepNo = 1 });
             Assert.True(repo.Save(ref task), repo.ErrDescription);
             IDBAccessor sys = m_db.Dba("ESSystem");
-            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-            Only(schNo);
+            int schNo = Only(task.Id);
 
             TaskRunner runner = Licensed();
             Assert.Equal(1, runner.LoadTask(true));

@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
-using System.Net.Sockets;
-using System.Threading;
 using CASDBWrapperLib;
 using CE3Rule;
 using CLDBCommon;
@@ -13,6 +11,7 @@ using ESSvr3;
 using Lorsario.Zenvaro.Core;
 using Novell.Directory.Ldap;
 using Xunit;
+using static ES_Tests.Slapd;
 
 namespace ESSvr3_Tests
 {
@@ -25,7 +24,6 @@ namespace ESSvr3_Tests
     [Collection("ES database")]
     public partial class SchedulerTests
     {
-        private const string Base = "dc=es,dc=test", Admin = "cn=admin,dc=es,dc=test", AdminPwd = "secret";
         private readonly EsDatabase m_db;
 
         public SchedulerTests(EsDatabase db)
@@ -103,13 +101,11 @@ namespace ESSvr3_Tests
             ESDelTask task = new ESDelTask();
             task.Name = m_db.Unique("del");
             task.Enable = true;
-            Daily(task.Schedule);
+            EsDatabase.Daily(task.Schedule);
             task.Steps.Add(new CESType_DelStep { RtId = t.RtId, StepNo = 1 });
             Assert.True(repo.Save(ref task), repo.ErrDescription);
             IDBAccessor sys = m_db.Dba("ESSystem");
-            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-            Only(schNo);
+            int schNo = Only(task.Id);
             DateTime planned = PlanTime(schNo);
 
             SchedulerService s = new SchedulerService();
@@ -141,12 +137,10 @@ namespace ESSvr3_Tests
             plan.Path = dir;
             plan.LogScope = 1;
             plan.AppIds = EsDatabase.AppId.ToString();
-            Daily(plan.Schedule);
+            EsDatabase.Daily(plan.Schedule);
             Assert.True(repo.Save(ref plan), repo.ErrDescription);
             IDBAccessor sys = m_db.Dba("ESSystem");
-            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = 'ESSystem' and State = 0",
-                plan.TaskId)).get_fieldsInt("SchNo", 0);
-            Only(schNo);
+            int schNo = Only(plan.TaskId, "ESSystem");
 
             SchedulerService s = new SchedulerService();
             double pTime = 0;
@@ -176,18 +170,12 @@ namespace ESSvr3_Tests
             ESRepairDataTask task = new ESRepairDataTask();
             task.Name = m_db.Unique("repair");
             task.Enable = true;
-            Daily(task.Schedule);
+            EsDatabase.Daily(task.Schedule);
             task.Steps.Add(new CESType_RepairDataStep { RtId = t.RtId, StepNo = 1, Op = CesEnum_RepairDataOp.Del });
             Assert.True(repo.Save(ref task), repo.ErrDescription);
-            int schNo = m_db.Dba("ESSystem").ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-            Only(schNo);
+            int schNo = Only(task.Id);
 
-            TaskRunner runner = Licensed();
-            Assert.Equal(1, runner.LoadTask(true));
-            int affected = 0;
-            string caseIds = "";
-            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+            RunLicensed();
             IESRecordset rs = app.ExecQuery("select Item from " + table.Name);
             Assert.Equal(1, rs.rowCount);
             Assert.Equal("kept", rs.get_fieldsText("Item"));
@@ -253,11 +241,7 @@ namespace ESSvr3_Tests
         public void BehindTheLicenceTheLdapSyncTaskImportsTheDirectoryUsers()
         {
             string dir = Path.Combine(Path.GetTempPath(), m_db.Unique("slapd"));
-            TcpListener free = new TcpListener(System.Net.IPAddress.Loopback, 0);
-            free.Start();
-            int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
-            free.Stop();
-            Process slapd = StartSlapd(dir, port);
+            Process slapd = Slapd.Start(dir, out int port);
             try
             {
                 string wang = m_db.Unique("wang");
@@ -274,18 +258,12 @@ namespace ESSvr3_Tests
                 sync.Connect(m_db.App, "", "");
                 ESSyncLdap task = sync.GetOne();
                 task.HasSche = true;
-                Daily(task.Schedule);
+                EsDatabase.Daily(task.Schedule);
                 Assert.True(sync.Save(ref task), sync.ErrDescription);
                 IDBAccessor sys = m_db.Dba("ESSystem");
-                int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                    task.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-                Only(schNo);
+                int schNo = Only(task.Id);
 
-                TaskRunner runner = Licensed();
-                Assert.Equal(1, runner.LoadTask(true));
-                int affected = 0;
-                string caseIds = "";
-                Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
+                RunLicensed();
                 IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
                 Assert.Equal(1, rs.get_fieldsInt("State"));
                 Assert.Equal(ResourceText(54617) + ": succeeded.", rs.get_fieldsText("Msg"));
@@ -303,10 +281,16 @@ namespace ESSvr3_Tests
             }
         }
 
-        /// <summary>The earliest pending row only, as the scheduler sees it: rows of the other tests are set aside.</summary>
-        private void Only(int schNo)
+        /// <summary>The pending schedule row (SchNo) of task taskId of database db, the only one, as the scheduler sees it: rows of
+        /// the other tests are set aside.</summary>
+        private int Only(int taskId, string db = EsDatabase.AppDb)
         {
-            EsDatabase.Exec(m_db.Dba("ESSystem"), "update ES_TaskSche set State = 3 where State = 0 and SchNo <> " + schNo);
+            IDBAccessor sys = m_db.Dba("ESSystem");
+            int schNo = sys.ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
+                taskId, db)).get_fieldsInt("SchNo", 0);
+            Assert.NotEqual(0, schNo);
+            EsDatabase.Exec(sys, "update ES_TaskSche set State = 3 where State = 0 and SchNo <> " + schNo);
+            return schNo;
         }
 
         private DateTime PlanTime(int schNo)
@@ -328,51 +312,14 @@ namespace ESSvr3_Tests
             return runner;
         }
 
-        private static LdapEntry Entry(string dn, string classes, params string[] values)
+        /// <summary>Behind the licence, the one pending task loaded and run; it succeeds.</summary>
+        private void RunLicensed()
         {
-            LdapAttributeSet set = new LdapAttributeSet();
-            set.Add(new LdapAttribute("objectClass", classes.Split(',')));
-            foreach (string v in values)
-            {
-                int i = v.IndexOf('=');
-                set.Add(new LdapAttribute(v.Substring(0, i), v.Substring(i + 1)));
-            }
-            return new LdapEntry(dn, set);
-        }
-
-        /// <summary>slapd (Debian's) in the foreground with a directory of its own under dir, listening on 127.0.0.1:port.</summary>
-        private static Process StartSlapd(string dir, int port)
-        {
-            Directory.CreateDirectory(Path.Combine(dir, "db"));
-            string conf = Path.Combine(dir, "slapd.conf");
-            File.WriteAllText(conf, string.Join("\n", "include /etc/ldap/schema/core.schema", "include /etc/ldap/schema/cosine.schema",
-                "include /etc/ldap/schema/inetorgperson.schema", "modulepath /usr/lib/ldap", "moduleload back_mdb", "database mdb",
-                "suffix \"" + Base + "\"", "rootdn \"" + Admin + "\"", "rootpw " + AdminPwd, "directory " + Path.Combine(dir, "db"), ""));
-            Process p = Process.Start(new ProcessStartInfo("/usr/sbin/slapd", "-d 0 -f " + conf + " -h ldap://127.0.0.1:" + port + "/")
-            { UseShellExecute = false });
-            for (int i = 0; i < 100; i++)
-            {
-                try
-                {
-                    using (new TcpClient("127.0.0.1", port)) return p;
-                }
-                catch (SocketException)
-                {
-                    Thread.Sleep(100);
-                }
-            }
-            throw new Exception("slapd did not start on port " + port);
-        }
-
-        private static void Daily(ESSchedule sche)
-        {
-            sche.Cycle = CESEnum_TimeUnit.tuDay;
-            sche.StartTime = DateTime.Now;
-            sche.EndTime = DateTime.Now.AddYears(1);
-            sche.Wks = "1111111";
-            sche.Months = "";
-            sche.TimesOneDay = 1;
-            sche.Interval = 1;
+            TaskRunner runner = Licensed();
+            Assert.Equal(1, runner.LoadTask(true));
+            int affected = 0;
+            string caseIds = "";
+            Assert.True(runner.ExecuteTask(ref affected, ref caseIds), runner.ErrDescription);
         }
 
         /// <summary>A daily auto-fill plan of a new template, saved as the plan page saves it; its pending schedule row alone.</summary>
@@ -391,13 +338,9 @@ namespace ESSvr3_Tests
             plan.UserId = u.Id;
             plan.CreatorId = u.Id;
             plan.Type = 1;
-            Daily(plan.Schedule);
+            EsDatabase.Daily(plan.Schedule);
             Assert.True(plans.Save(plan), plans.ErrDescription);
-            int schNo = m_db.Dba("ESSystem").ExecQuery(string.Format("select SchNo from ES_TaskSche where TaskId = {0} and Db = '{1}' and State = 0",
-                plan.Id, EsDatabase.AppDb)).get_fieldsInt("SchNo", 0);
-            Assert.NotEqual(0, schNo);
-            Only(schNo);
-            return schNo;
+            return Only(plan.Id);
         }
     }
 }
