@@ -88,9 +88,7 @@ namespace ESDmCs.Tests
         public void DocumentsAreFoundByNameAPageAtATimeInFoldersTheUserMayRead()
         {
             ESUser owner = repos.User();
-            EsDatabase.Exec(db.Dba("ESSystem"), string.Format("insert into ES_SesLog (SesId, UserId, UserLogin, Computer, Ip) values ({0}, {0}, '{1}', 'pc1', '10.0.0.1')", owner.Id, owner.Login));
-            CESTypeConnState st = db.As(owner);
-            st.loginInfo.sesId = owner.Id.ToString();
+            CESTypeConnState st = repos.SignedIn(owner);
             ESDm repo = repos.NewRepository(st);
             ESDmDocRepo docs = new ESDmDocRepo(st);
             string work = Work(db, "ESDmCs.Tests.find");

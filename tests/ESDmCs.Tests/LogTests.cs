@@ -24,9 +24,7 @@ namespace ESDmCs.Tests
         public void RepositoryAndDocumentActionsAreLoggedForTheSession()
         {
             ESUser u = repos.User();
-            EsDatabase.Exec(db.Dba("ESSystem"), string.Format("insert into ES_SesLog (SesId, UserId, UserLogin, Computer, Ip) values ({0}, {0}, '{1}', 'pc1', '10.0.0.1')", u.Id, u.Login));
-            CESTypeConnState st = db.As(u);
-            st.loginInfo.sesId = u.Id.ToString();
+            CESTypeConnState st = repos.SignedIn(u);
             ESDm repo = repos.NewRepository(st);
             ESDmDocRepo docs = new ESDmDocRepo(st);
             string work = DocumentTests.Work(db, "ESDmCs.Tests.log");

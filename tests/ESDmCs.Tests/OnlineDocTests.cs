@@ -28,10 +28,7 @@ namespace ESDmCs.Tests
         [Fact]
         public void DocumentIsOpenedOnlineThroughTheSiteWithASignedRequest()
         {
-            ESUser u = repos.User();
-            EsDatabase.Exec(db.Dba("ESSystem"), string.Format("insert into ES_SesLog (SesId, UserId, UserLogin, Computer, Ip) values ({0}, {0}, '{1}', 'pc1', '10.0.0.1')", u.Id, u.Login));
-            CESTypeConnState st = db.As(u);
-            st.loginInfo.sesId = u.Id.ToString();
+            CESTypeConnState st = repos.SignedIn(repos.User());
             ESDm repo = repos.NewRepository(st);
             ESDmDocRepo docs = new ESDmDocRepo(st);
             ESDmDoc doc = DocumentTests.NewDoc(docs, repo, repo.FolderId, DocumentTests.Work(db, "ESDmCs.Tests.online"), "c.txt", "c");

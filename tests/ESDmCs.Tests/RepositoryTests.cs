@@ -25,6 +25,15 @@ namespace ESDmCs.Tests
             return new ESUser { Id = n, Login = db.Unique("u"), Name = "User " + n };
         }
 
+        /// <summary>The application's connection state of u signed in: his session in ESSystem's ES_SesLog, its id in sesId.</summary>
+        internal CESTypeConnState SignedIn(ESUser u)
+        {
+            EsDatabase.Exec(db.Dba("ESSystem"), string.Format("insert into ES_SesLog (SesId, UserId, UserLogin, Computer, Ip) values ({0}, {0}, '{1}', 'pc1', '10.0.0.1')", u.Id, u.Login));
+            CESTypeConnState st = db.As(u);
+            st.loginInfo.sesId = u.Id.ToString();
+            return st;
+        }
+
         /// <summary>A repository saved as the repository dialog saves one, under D:\dm on the file server.</summary>
         internal ESDm NewRepository(CESTypeConnState st)
         {

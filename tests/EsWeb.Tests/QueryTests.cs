@@ -20,11 +20,6 @@ namespace EsWeb.Tests
             m_site = site;
         }
 
-        static string Unique(string prefix)
-        {
-            return prefix + Guid.NewGuid().ToString("N").Substring(0, 8);
-        }
-
         /// <summary>A query over a data table and all its fields, saved as the designer saves one and allowed to the web API key.</summary>
         cESQry NewQuery(string name, string dtName)
         {
@@ -50,7 +45,7 @@ namespace EsWeb.Tests
         [Fact]
         public void GetQryDataGivesTheRowsTheConditionSelects()
         {
-            string name = Unique("qry");
+            string name = m_site.Unique("qry");
             m_site.NewTemplate(name);
             Site.Exec(m_site.Dba(), "insert into " + name + "_t (Item) values ('Bolts'), ('Nuts')");
             cESQry q = NewQuery(name, name + "_t");
@@ -74,9 +69,9 @@ namespace EsWeb.Tests
         [Fact]
         public void McpGetTmpListListsTheTemplatesTheUserMayOpen()
         {
-            ESUser u = m_site.NewUser(Unique("mcp"), "Pw-12345");
-            cTmp granted = m_site.NewTemplate(Unique("open"));
-            cTmp other = m_site.NewTemplate(Unique("shut"));
+            ESUser u = m_site.NewUser("Pw-12345");
+            cTmp granted = m_site.NewTemplate(m_site.Unique("open"));
+            cTmp other = m_site.NewTemplate(m_site.Unique("shut"));
             cTmpRepo tr = new cTmpRepo();
             tr.Connect(m_site.AdminSt(), "", "");
             granted.Acl.Add(new cBOAci { AuthBy = 1, UserId = u.Id, R = true });
@@ -94,13 +89,13 @@ namespace EsWeb.Tests
         [Fact]
         public void McpGetQryDataGivesTheRowsOnlyToAGrantedUser()
         {
-            string name = Unique("mq");
+            string name = m_site.Unique("mq");
             m_site.NewTemplate(name);
             Site.Exec(m_site.Dba(), "insert into " + name + "_t (Item) values ('Bolts')");
             cESQry q = NewQuery(name, name + "_t");
             Assert.Contains("_rcId", q.Spec);
-            ESUser granted = m_site.NewUser(Unique("mcp"), "Pw-12345");
-            ESUser other = m_site.NewUser(Unique("mcp"), "Pw-12345");
+            ESUser granted = m_site.NewUser("Pw-12345");
+            ESUser other = m_site.NewUser("Pw-12345");
             ESQryRepo repo = new ESQryRepo();
             repo.Connect(m_site.AdminSt(), "", "");
             q.Acl.Add(new cBOAci { AuthBy = 1, UserId = granted.Id, R = true });

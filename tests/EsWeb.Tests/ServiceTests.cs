@@ -40,7 +40,7 @@ namespace EsWeb.Tests
         [Fact]
         public void UserManageAddsTheUserToTheApplications()
         {
-            string login = "ws" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string login = m_site.Unique("ws");
             string answer = SoapAddUser(login, Site.ServiceUser, Site.ServicePassword);
             Assert.Contains("AddUserResult", answer);
             Assert.Equal(login + "@example.com", m_site.Scalar("select Email from ES_User where UserLogin = '" + login + "'"));
@@ -49,7 +49,7 @@ namespace EsWeb.Tests
         [Fact]
         public void UserManageRefusesACallerNotInItsConfiguration()
         {
-            string login = "ws" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string login = m_site.Unique("ws");
             SoapAddUser(login, Site.ServiceUser, "wrong");
             Assert.Null(m_site.Scalar("select UserId from ES_User where UserLogin = '" + login + "'"));
         }
@@ -105,7 +105,7 @@ namespace EsWeb.Tests
         [Fact]
         public void MdmUserSyncDisablesAUserThatLeft()
         {
-            ESUser u = m_site.NewUser("md" + Guid.NewGuid().ToString("N").Substring(0, 8), "Pw-12345");
+            ESUser u = m_site.NewUser("Pw-12345");
             string body = JsonConvert.SerializeObject(new { esbInfo = new { instId = "1" }, requestInfo = new { ESB = new { DATA = new { DATAINFOS = new { PUUID = "p1",
                 DATAINFO = new[] { new { CODE = "c1", UUID = "u1", DESC6 = u.Login, DESC9 = "LOFF" } } } } } } });
             using (var c = m_site.Client())
@@ -175,7 +175,7 @@ namespace EsWeb.Tests
         [Fact]
         public void ALoginIsRefusedByTheLicenceCheck()
         {
-            ESUser u = m_site.NewUser("lg" + Guid.NewGuid().ToString("N").Substring(0, 8), "Pw-12345");
+            ESUser u = m_site.NewUser("Pw-12345");
             using (var c = m_site.Client())
             {
                 var form = new FormUrlEncodedContent(new Dictionary<string, string> { { "login", JsonConvert.SerializeObject(new { Db = Site.AppDb, Uid = u.Login, Pwd = "Pw-12345" }) } });

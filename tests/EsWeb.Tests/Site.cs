@@ -6,7 +6,7 @@ using System.Net.Http;
 using System.Security.Cryptography;
 using System.Text;
 using CLDBCommon;
-using ES_Pub_Functions;
+using ES_Tests;
 using Lorsario.Zenvaro.Core;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -15,30 +15,20 @@ using Xunit;
 namespace EsWeb.Tests
 {
     /// <summary>
-    /// ESSystem and an application database made by the core's database tools (schemas of ESMasterDB, filled with
-    /// the scripts ESSystem.ini and ESApp.ini list), the application registered in ES_Application with a web API
-    /// key in its ES_WebApiSetting, and a copy of the site started on them through start-esweb.sh.
+    /// The ES database of ES.Tests (EsDatabase: ESSystem and the application database, registered in ES_Application)
+    /// with a web API key in the application's ES_WebApiSetting, and a copy of the site started on them through
+    /// start-esweb.sh.
     /// </summary>
-    public class Site : IDisposable
+    public class Site : EsDatabase, IDisposable
     {
-        public const string AppDb = "esweb_app";
-        public const int AppId = 904;
         public const string AppKey = "esweb-tests", AppSecret = "secret";
         public const string Url = "http://127.0.0.1:8095/";
         public const string ServiceUser = "caller", ServicePassword = "pw";
-        public readonly CESTypeConnState Sys;
         readonly string m_run, m_root, m_script;
 
         public Site()
         {
-            Sys = DBHelper.GetConnBeforeLogin("127.0.0.1", 7777, "ESSystem", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "server.ini"));
-            if (Dba("postgres").ExecQuery("select 1 from pg_database where datname = 'esmasterdb'").rowCount == 0)
-                Exec(Dba("postgres"), "create database ESMasterDB");
-            IDBM20 idbm = IDBMFactory.CreateIDBM(DBMSTypes.dmOpenGauss, Sys);
-            Create(idbm, "ESSystem", "ESSystem.ini");
-            Create(idbm, AppDb, "ESApp.ini");
-            Exec(Dba("ESSystem"), string.Format("insert into ES_Application (Db, AppId, AppName, CreTime) values ('{0}', {1}, '{0}', localtimestamp)", AppDb, AppId));
-            Exec(Dba(AppDb), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values (1, 'tests', 1, '"
+            Exec(Dba(), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values (1, 'tests', 1, '"
                 + AppKey + "', '" + AppSecret + "', '', 'AddUser,UpdateUser,DeleteUser,DisableUser,EnableUser,GetToDoList,GetQryData,GetReportData,NewCase,DeleteCase,AccountVerify')");
 
             string repo = AppDomain.CurrentDomain.BaseDirectory;
@@ -51,28 +41,6 @@ namespace EsWeb.Tests
                 + ServiceUser + "\" password=\"" + ServicePassword + "\" /></Users></Security></Config>");
             m_script = Path.Combine(m_root, "start-esweb.sh");
             Run("");
-        }
-
-        void Create(IDBM20 idbm, string db, string iniFile)
-        {
-            Exec(Dba("ESMasterDB"), "drop schema if exists " + db + " cascade");
-            Assert.True(idbm.CreateDB(db, ""), idbm.ErrDescription);
-            string dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DBScripts");
-            foreach (string name in File.ReadAllLines(Path.Combine(dir, iniFile)))
-                if (name.Trim() != "") idbm.ExecScriptFile(db, Path.Combine(dir, "openGauss", name.Trim() + ".sql"), Sys.uid, Sys.pwd);
-        }
-
-        public IDBAccessor Dba(string db = AppDb)
-        {
-            CESTypeConnState st = Sys;
-            st.db = db;
-            return DBHelper.CreateDba(st);
-        }
-
-        public static void Exec(IDBAccessor dba, string sql)
-        {
-            Assert.True(dba.ExecSql(ref sql), dba.errDescription);
-            dba.CommitTrans();
         }
 
         /// <summary>
@@ -108,28 +76,7 @@ namespace EsWeb.Tests
         /// <summary>The application database as its administrator (user 1) works in it.</summary>
         public CESTypeConnState AdminSt()
         {
-            CESTypeConnState st = Sys;
-            st.db = AppDb;
-            st.loginInfo.userId = 1;
-            st.loginInfo.userLogin = "admin";
-            st.loginInfo.userName = "admin";
-            st.loginInfo.appId = AppId;
-            return st;
-        }
-
-        /// <summary>A user of the application database with the password pwd, saved as the user manager saves one.</summary>
-        public ESUser NewUser(string login, string pwd)
-        {
-            CESTypeConnState st = Sys;
-            st.db = AppDb;
-            ESUserRepo repo = new ESUserRepo();
-            repo.Connect(st, "", "");
-            ESUser u = new ESUser();
-            u.Login = login;
-            u.Name = "User " + login;
-            u.Pwd = pwd;
-            Assert.True(repo.Save(ref u), repo.ErrDescription);
-            return u;
+            return As(new ESUser { Id = 1, Login = "admin", Name = "admin" });
         }
 
         /// <summary>The first value of a query in the application database (null when there is no row).</summary>

@@ -16,11 +16,6 @@ namespace EsWeb.Tests
             m_site = site;
         }
 
-        static string Unique(string prefix)
-        {
-            return prefix + Guid.NewGuid().ToString("N").Substring(0, 8);
-        }
-
         void AssertOk(JObject r)
         {
             Assert.True((int?)r["errcode"] == 0, r.ToString());
@@ -28,7 +23,7 @@ namespace EsWeb.Tests
 
         string AddUser()
         {
-            string login = Unique("api");
+            string login = m_site.Unique("api");
             AssertOk(m_site.Call("AddUser", new { userLogin = login, userName = "Name " + login, mobilePhone = "13800000000", email = login + "@example.com" }));
             return login;
         }
@@ -78,7 +73,7 @@ namespace EsWeb.Tests
         [Fact]
         public void GetToDoListListsTheUsersWorkItems()
         {
-            string wiId = Unique("WT").Substring(0, 10), desc = Unique("Check ");
+            string wiId = m_site.Unique("WT"), desc = m_site.Unique("Check ");
             Site.Exec(m_site.Dba(), "insert into ES_WorkItem (WiId, State, CreBy, CreByName, CreDate, WiDesc) values ('" + wiId + "', 0, 1, 'Admin', localtimestamp, '" + desc + "')");
             Site.Exec(m_site.Dba(), "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('" + wiId + "', 1, 0)");
             string login = (string)m_site.Scalar("select UserLogin from ES_User where UserId = 1");
@@ -91,7 +86,7 @@ namespace EsWeb.Tests
         [Fact]
         public void GetReportDataGivesTheTemplatesRecords()
         {
-            string name = Unique("rep"), rcId = Unique("RC").Substring(0, 10);
+            string name = m_site.Unique("rep"), rcId = m_site.Unique("RC");
             cTmp t = m_site.NewTemplate(name);
             Site.Exec(m_site.Dba(), "insert into ES_RepCase (RcId, RtId, State) values ('" + rcId + "', '" + t.RtId + "', 1)");
             Site.Exec(m_site.Dba(), "insert into " + name + "_t (" + ESCreateDB.SqlHelper.SysFldName(CESEnum_SysFld.sysRcId) + ", Item) values ('" + rcId + "', 'Bolts')");
@@ -109,9 +104,9 @@ namespace EsWeb.Tests
         [Fact]
         public void NewCaseAnswersTheCoresError()
         {
-            string name = Unique("new");
+            string name = m_site.Unique("new");
             m_site.NewTemplate(name);
-            ESUser filler = m_site.NewUser(Unique("fill"), "Pw-12345");
+            ESUser filler = m_site.NewUser("Pw-12345");
             JObject r = m_site.Call("NewCase", new { rtName = name, filler = filler.Name, records = new[] { new { dts = new[] { new { dtName = name + "_t", datas = new[] { new { flds = new[] { new { fldName = "Item", value = "x" } } } } } } } } });
             Assert.NotEqual(0, (int)r["errcode"]);
             Assert.Contains("CaseNew", (string)r["errmsg"]);
@@ -121,7 +116,7 @@ namespace EsWeb.Tests
         [Fact]
         public void AccountVerifyChecksThePassword()
         {
-            ESUser u = m_site.NewUser(Unique("av"), "Pw-12345");
+            ESUser u = m_site.NewUser("Pw-12345");
             JObject ok = m_site.Call("AccountVerify", new { loginName = u.Login, pw = "Pw-12345" });
             AssertOk(ok);
             Assert.Equal(u.Id, (int)ok["userId"]);
@@ -132,7 +127,7 @@ namespace EsWeb.Tests
         [Fact]
         public void DeleteCaseFindsNoCaseForACondition()
         {
-            string name = Unique("del");
+            string name = m_site.Unique("del");
             m_site.NewTemplate(name);
             JObject r = m_site.Call("DeleteCase", new { rtName = name, cond = new[] { new { dtName = name + "_t", fldName = "Item", value = "none", op = "=" } } });
             Assert.Equal(110, (int)r["errcode"]);
