@@ -550,7 +550,7 @@ namespace EsWeb.Models
         public static int GetFileSizeLimit(string s)
         {
             if (string.IsNullOrWhiteSpace(s)) return 0;
-            s = s.Trim().ToUpperInvariant();
+            s = s.Trim().ToUpperInvariant().TrimEnd('B');
             long mul = s.EndsWith("M") ? 1024 * 1024 : s.EndsWith("K") ? 1024 : 1;
             return double.TryParse(s.TrimEnd('M', 'K', 'B'), NumberStyles.Any, CultureInfo.InvariantCulture, out var v) ? (int)(v * mul) : 0;
         }
