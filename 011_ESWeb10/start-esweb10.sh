@@ -26,8 +26,6 @@ http {
         listen 127.0.0.1:$port;
         root $root;
         location / {
-            index main_Login.aspx;
-            fastcgi_index main_Login.aspx;
             fastcgi_pass unix:$run/fcgi.sock;
             include /etc/nginx/fastcgi_params;
             fastcgi_param PATH_INFO "";

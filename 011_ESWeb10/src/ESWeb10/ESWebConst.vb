@@ -2,12 +2,8 @@
 ' that stand nowhere else, written from what their callers use them for.
 
 Namespace ESBase
-    ''' <summary>Separators, XML names of the list/filter documents and resource keys of the pop-up lists.</summary>
+    ''' <summary>XML names of the list/filter documents and resource keys of the pop-up lists.</summary>
     Public Class ESConst
-        ''' <summary>Joins the items of a list of ids, names or fields (f_appItemToList, Split).</summary>
-        Public Const cstMESepa As String = ","
-        ''' <summary>Joins the values of a range's cells (Rules.cstSplitInV).</summary>
-        Public Const cstSplitInV As String = "#####"
         Public Const g_EO_Xml_LIST As String = "list"
         Public Const g_EO_Xml_E_fld As String = "fld"
         ''' <summary>Start of the XPath to a field element by its name; the caller closes it with the name and "']".</summary>
@@ -47,31 +43,7 @@ End Namespace
 Namespace ESWeb10.ESWeb10
     ''' <summary>Keys of a cell's property table (ExcelView).</summary>
     Public Class ProNames
-        Public Const kvalue As String = "value"
-        Public Const kcolspan As String = "colspan"
-        Public Const krowspan As String = "rowspan"
-        Public Const kinputType As String = "inputType"
         Public Const kdataInputFieldID As String = "dataInputFieldID"
-        Public Const kcellId As String = "cellId"
-        Public Const krowId As String = "rowId"
-        Public Const krowid2 As String = "rowid2"
-        Public Const kFileName As String = "FileName"
-        Public Const kPicFileName As String = "PicFileName"
-        Public Const kPicFileNo As String = "PicFileNo"
-        Public Const kattachFileName As String = "attachFileName"
-        Public Const kbtnName As String = "btnName"
-        Public Const kcodeType As String = "codeType"
-        Public Const kdivStyleName As String = "divStyleName"
-        Public Const kdownLink As String = "downLink"
-        Public Const kfilesExtName As String = "filesExtName"
-        Public Const kformLinkKind As String = "formLinkKind"
-        Public Const kguid As String = "guid"
-        Public Const kjobresultsImageNo As String = "jobresultsImageNo"
-        Public Const klocalPicPath As String = "localPicPath"
-        Public Const ksCAattachFileName As String = "sCAattachFileName"
-        Public Const ksPicFullPath As String = "sPicFullPath"
-        Public Const ksTmpValue As String = "sTmpValue"
-        Public Const kupLoadFile As String = "upLoadFile"
     End Class
 
     ''' <summary>Error numbers that errWindow.errDebug shows.</summary>
@@ -100,23 +72,9 @@ Namespace ESWeb10.ESWeb10
         byChartTitle = 8
     End Enum
 
-    ''' <summary>Column types of a grid column (BaseBook.5).</summary>
-    Public Enum CESEnum_colType
-        clnumFloat = 1
-        clnumDateTime = 3
-        clnumCheckBox = 5
-        clnumRadio = 6
-    End Enum
-
     Public Enum CESEnum_UserVerifyLevel
         None = 0
         High = 2
-    End Enum
-
-    ''' <summary>Who fills a signature field: the system or the user.</summary>
-    Public Enum SignFldType
-        System = 0
-        FillIn = 1
     End Enum
 
     ''' <summary>Excel's border weights, as the cell formats store them.</summary>
@@ -184,24 +142,9 @@ Namespace ESWeb10.ESWeb10
     End Enum
 
     Public Module ESWebConst
-        ''' <summary>Prefix of a local table's name; the table's id follows (as cescfgStdCln's "tab" &amp; tabId).</summary>
-        Public Const cstTab As String = "tab"
-        Public Const c_cTabFldsList As String = ""
         ''' <summary>Resource key of the empty entry of a pop-up list, and the operator a tree group filters with.</summary>
         Public Const g_FB_NULL As String = "g_FB_NULL"
         Public Const g_ef_List_TreeGrp_Like As String = "like"
-        Public Const LOCAL_VAL_SCP_TABLE_NM As String = "tab"
-        Public Const LOCAL_VAL_SCP_FLD_NM As String = "kk"
-        ''' <summary>Insert flags of BaseBook.delRC: rows or columns.</summary>
-        Public Const cRAREA As String = "r"
-        Public Const cCAREA As String = "c"
-        Public Enum enumubDirect
-            Up = 0
-            Down = 1
-            Left = 2
-            Right = 3
-        End Enum
-        Public ReadOnly cubDirect() As String = {"up", "down", "left", "right"}
     End Module
 End Namespace
 

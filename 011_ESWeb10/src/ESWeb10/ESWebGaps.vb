@@ -37,16 +37,7 @@ Namespace ESWeb10.ESWeb10
         Public AcctDay As Integer
         Public DftRtId As String
 
-        ''' <summary>The session's local database, under the names the form code uses for it.</summary>
-        Public Property localDBConn As IDBAccessor
-            Get
-                Return localDba
-            End Get
-            Set(value As IDBAccessor)
-                localDba = value
-            End Set
-        End Property
-
+        ''' <summary>The session's local database, under the name the form code uses for it.</summary>
         Public Property OwIcKvnIVD As IDBAccessor
             Get
                 Return localDba
@@ -124,22 +115,6 @@ Namespace ESWeb10.ESWeb10
             Me.OpenWiId = wiId
             Me.IsReadOnly = isReadOnly
         End Sub
-    End Class
-End Namespace
-
-Namespace ESWeb10.ESWeb10
-    ''' <summary>The template's workflow row (ES_WorkFlow) that BaseBook.LoadWorkFlowInfo reads: five codes and the type.</summary>
-    Friend Structure KBJVyKepT43RIRBbCL
-        Public EKhSzuZfq6 As String
-        Public HIuc6Tjum7 As String
-        Public XaocabqL0p As String
-        Public qOTclPyrtG As String
-        Public OoIcSO2ODt As String
-        Public fbucchm5sp As Integer
-    End Structure
-
-    ''' <summary>The cells a book leaves out of calculation; BaseBook holds one.</summary>
-    Friend Class NoCalCellsInfo
     End Class
 End Namespace
 

@@ -16,7 +16,7 @@ Imports ESCommon10
 Namespace ESWeb10
 Namespace ESWeb10
 Partial Public Class BaseBook
-    Public moTsNode As System.Xml.XmlElement
+    Public moTsNode As Xml.XmlElement
     Private moXLTables As xlTables
 
     ''' <summary>
@@ -34,8 +34,8 @@ Partial Public Class BaseBook
         Dim right As Integer
         Dim fld As xlField
         Dim tb As xlTable
-        Dim xn As System.Xml.XmlElement
-        Dim xn1 As System.Xml.XmlElement
+        Dim xn As Xml.XmlElement
+        Dim xn1 As Xml.XmlElement
         Dim rng As xlRng
         Dim i As Integer
         Dim td As String
@@ -58,7 +58,7 @@ Partial Public Class BaseBook
 
         ' For a type 4 node, the range comes from the child node that carries fldName.
         If xn.GetAttribute("type") = 4 Then
-            Dim xnTm As System.Xml.XmlElement
+            Dim xnTm As Xml.XmlElement
             xnTm = xn.SelectSingleNode("xn[@fldName]")
             left = xnTm.GetAttribute(insertFlag & "rc")
             right = xnTm.GetAttribute(insertFlag & "rcEnd")

@@ -29,7 +29,7 @@ Namespace ESWeb10.ESWeb10
         Private m_oTmpWord As ESTmpWord
         Private m_oTmpWordRepo As New ESTmpWordRepo
         Private m_sPicPath As String
-        Private m_oRtTabs As CLDBESCore_X64.ESRtTablesWord
+        Private m_oRtTabs As ESRtTablesWord
         Private m_oRtTabs_1 As ESRtTables
         Private m_hPic As Dictionary(Of String, String)
 
@@ -75,7 +75,7 @@ Namespace ESWeb10.ESWeb10
                 Dim aryFileName() As String
 
                 Randomize()
-                sTempTileName = DateAndTime.Timer & Rnd()
+                sTempTileName = Timer() & Rnd()
                 sChartPath = Server.MapPath("../chart") & "\"
                 ' Only the file-name part of the query value is kept. A name without a .doc or
                 ' .docx ending gets .docx, e.g. "report" becomes "report.docx".

@@ -1,4 +1,4 @@
-Imports ESUser
+Imports ESCal3.ESUser
 Imports ESCMServer.ESBaseClass
 Imports System.Drawing
 Imports System.Web.UI

@@ -27,12 +27,12 @@ Partial Public Class BaseBook
         Dim j As Integer
         Dim Rc As System.Xml.XmlElement
         Dim Td As System.Xml.XmlElement
-        Dim oSheets As System.Xml.XmlNodeList
+        Dim oSheets As Xml.XmlNodeList
         Dim Sheets As System.Xml.XmlElement
         Dim Areas As System.Xml.XmlElement
         Dim Area As System.Xml.XmlElement
         Dim TrNew As System.Xml.XmlElement = Nothing
-        Dim RcNewOld As System.Xml.XmlElement = Nothing
+        Dim RcNewOld As Xml.XmlElement = Nothing
         Dim isNew As Boolean = False
         Dim childR As Integer
         Dim csI As Integer
@@ -94,18 +94,18 @@ Partial Public Class BaseBook
 
             ' Sheets with the same style share one Area. A later sheet then reuses the earlier
             ' sheet's Tr rows instead of appending new ones.
-            Area = CType(Rc.SelectSingleNode("Area[@style='" & currSheetStyle & "']"), System.Xml.XmlElement)
+            Area = CType(Rc.SelectSingleNode("Area[@style='" & currSheetStyle & "']"), Xml.XmlElement)
             '取得地區對照表
             If Area Is Nothing Then
                 isNew = True
             Else
                 isNew = False
                 If tableIndex = 4 Then
-                    Areas = CType(Sheets.SelectSingleNode("TableData"), System.Xml.XmlElement)
+                    Areas = CType(Sheets.SelectSingleNode("TableData"), Xml.XmlElement)
                     ' The attribute named startCol holds a count, not a start. For example, sCol 3
                     ' and eCol 5 give 3, and this value becomes the loop bound ca further down.
                     Area.SetAttribute("startCol", CStr(CLng(Areas.GetAttribute("eCol")) - CLng(Areas.GetAttribute("sCol")) + 1))
-                    Areas = CType(Sheets.SelectSingleNode("TableData"), System.Xml.XmlElement)
+                    Areas = CType(Sheets.SelectSingleNode("TableData"), Xml.XmlElement)
                     Area.SetAttribute("startRow", CStr(CLng(Areas.GetAttribute("eRow")) - CLng(Areas.GetAttribute("sRow")) + 1))
                 End If
             End If
@@ -115,9 +115,9 @@ Partial Public Class BaseBook
                 Rc.AppendChild(Area)
                 Area.SetAttribute("style", currSheetStyle)
                 If tableIndex = 4 Then
-                    Areas = CType(Sheets.SelectSingleNode("TableData"), System.Xml.XmlElement)
+                    Areas = CType(Sheets.SelectSingleNode("TableData"), Xml.XmlElement)
                     Area.SetAttribute("startCol", CStr(CLng(Areas.GetAttribute("eCol")) - CLng(Areas.GetAttribute("sCol")) + 1))
-                    Areas = CType(Sheets.SelectSingleNode("TableData"), System.Xml.XmlElement)
+                    Areas = CType(Sheets.SelectSingleNode("TableData"), Xml.XmlElement)
                     Area.SetAttribute("startRow", CStr(CLng(Areas.GetAttribute("eRow")) - CLng(Areas.GetAttribute("sRow")) + 1))
                 End If
             End If
@@ -170,7 +170,7 @@ Partial Public Class BaseBook
                         errSpec.Add(errSpecItem)
                     End If
 
-                    RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), System.Xml.XmlElement)
+                    RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), Xml.XmlElement)
                     If RcNewOld Is Nothing Then
                         RcNewOld = doc.CreateElement("Td")
                         TrNew.AppendChild(RcNewOld)
@@ -279,7 +279,7 @@ Partial Public Class BaseBook
                         End If
 
                         If Not isNew Then
-                            RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), System.Xml.XmlElement)
+                            RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), Xml.XmlElement)
                         End If
                         If RcNewOld Is Nothing OrElse isNew Then
                             RcNewOld = doc.CreateElement("Td")
@@ -375,7 +375,7 @@ Partial Public Class BaseBook
                 '自由列行
 
                 'Table的元素
-                Td = CType(Sheets.SelectSingleNode("TableData"), System.Xml.XmlElement)
+                Td = CType(Sheets.SelectSingleNode("TableData"), Xml.XmlElement)
                 ' These are the counts computed from TableData above. Each pair (i, j) yields one
                 ' Tr, so ra = 2 and ca = 3 give six rows numbered 1 to 6.
                 ra = CInt(Area.GetAttribute("startRow"))
@@ -455,7 +455,7 @@ Partial Public Class BaseBook
                             End If
 
                             If Not isNew Then
-                                RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), System.Xml.XmlElement)
+                                RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), Xml.XmlElement)
                             End If
                             If isNew OrElse RcNewOld Is Nothing Then
                                 RcNewOld = doc.CreateElement("Td")

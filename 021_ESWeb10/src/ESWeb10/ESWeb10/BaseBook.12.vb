@@ -17,7 +17,7 @@ Partial Public Class BaseBook
     ''' </summary>
     Dim NAqSpXaGe1 As Dictionary(Of String, Integer)
 
-    Private Sub SetCellLocation(ByVal element As System.Xml.XmlElement, ByVal sheetIndex As Integer, ByVal row As Long, ByVal col As Long)
+    Private Sub SetCellLocation(ByVal element As Xml.XmlElement, ByVal sheetIndex As Integer, ByVal row As Long, ByVal col As Long)
 
         Dim cell As Hashtable
         cell = ArrV(sheetIndex)(row)(col)
@@ -104,14 +104,14 @@ Partial Public Class BaseBook
 
     End Function
 
-    Private Sub RemoveSheetHeaders(ByRef specialRoot As System.Xml.XmlElement, ByRef allRoot As System.Xml.XmlElement, ByVal sheetIndex As Integer)
+    Private Sub RemoveSheetHeaders(ByRef specialRoot As Xml.XmlElement, ByRef allRoot As Xml.XmlElement, ByVal sheetIndex As Integer)
 
         ' delete all colHd/rwHd of specified sheet in fcsSpecial and fcsAll!
 
-        Dim nodes As System.Xml.XmlNodeList
+        Dim nodes As Xml.XmlNodeList
         Dim idList As String = ""
-        Dim node As System.Xml.XmlElement
-        Dim match As System.Xml.XmlElement
+        Dim node As Xml.XmlElement
+        Dim match As Xml.XmlElement
         Dim filter As String
 
         ' A sheetIndex of -1 skips the per-sheet lookup. The query below still runs and can still
@@ -143,7 +143,7 @@ Partial Public Class BaseBook
             filter = DynamicCast.f7QptqMRF40pQ59lOO(DynamicCast.pVt7PmX8gyqhQMBlsy2) & idList & DynamicCast.fCARU7YnKEGuc1TXeP0(DynamicCast.pVt7PmX8gyqhQMBlsy2)
             nodes = specialRoot.SelectNodes(DynamicCast.kWQUD3KJhMLEGlsGD73(DynamicCast.pVt7PmX8gyqhQMBlsy2) & filter)
             For Each node In nodes
-                node.ParentNode.RemoveChild(CType(node, System.Xml.XmlNode))
+                node.ParentNode.RemoveChild(CType(node, Xml.XmlNode))
 
                 ' The matching entry in allRoot is found by the removed node's attribute. If no
                 ' entry exists, it is skipped.
@@ -158,14 +158,14 @@ Partial Public Class BaseBook
 
             nodes = specialRoot.SelectNodes(DynamicCast.PLFRjwr91S3x1paDqr3(DynamicCast.pVt7PmX8gyqhQMBlsy2) & filter)
             For Each node In nodes
-                node.ParentNode.RemoveChild(CType(node, System.Xml.XmlNode))
+                node.ParentNode.RemoveChild(CType(node, Xml.XmlNode))
             Next
 
             ' remove all headers in fcsAll
             nodes = specialRoot.SelectNodes(DynamicCast.CCBOUalBafFF61rhLi1(DynamicCast.pVt7PmX8gyqhQMBlsy2) & filter)
 
             For Each node In nodes
-                node.ParentNode.RemoveChild(CType(node, System.Xml.XmlNode))
+                node.ParentNode.RemoveChild(CType(node, Xml.XmlNode))
             Next
 
         End If
@@ -178,8 +178,8 @@ Partial Public Class BaseBook
         Dim col As Integer
         Dim row As Integer
 
-        Dim nodes As System.Xml.XmlNodeList = Me.moCsRoot.SelectNodes(DynamicCast.R1l26bH3a9rjdXgDgm3(DynamicCast.pVt7PmX8gyqhQMBlsy2))
-        Dim node As System.Xml.XmlElement
+        Dim nodes As Xml.XmlNodeList = Me.moCsRoot.SelectNodes(DynamicCast.R1l26bH3a9rjdXgDgm3(DynamicCast.pVt7PmX8gyqhQMBlsy2))
+        Dim node As Xml.XmlElement
         Dim text As String
 
         For Each node In nodes
@@ -203,7 +203,7 @@ Partial Public Class BaseBook
     Private Sub CalcFormatConditions()
 
         Dim list As ArrayList
-        Dim root As System.Xml.XmlElement
+        Dim root As Xml.XmlElement
         root = Me.moFcsAllRoot
 
         ' If the root is missing or has no conditions, nothing is recalculated.
@@ -212,7 +212,7 @@ Partial Public Class BaseBook
 
         list = New ArrayList
 
-        Dim condition As System.Xml.XmlElement
+        Dim condition As Xml.XmlElement
         For Each condition In root
             moCalculator.calFormatConditions(condition)
         Next
@@ -289,10 +289,10 @@ Partial Public Class BaseBook
 
         Dim colStart As Integer, colEnd As Integer, rowStart As Integer, rowEnd As Integer
 
-        Dim nodes As System.Xml.XmlNodeList
-        Dim formatNode As System.Xml.XmlElement
-        Dim rangeNode As System.Xml.XmlElement
-        Dim parentElement As System.Xml.XmlElement
+        Dim nodes As Xml.XmlNodeList
+        Dim formatNode As Xml.XmlElement
+        Dim rangeNode As Xml.XmlElement
+        Dim parentElement As Xml.XmlElement
         Dim rowFirst As Integer, rowLast As Integer, sheetId As String
         Dim srcCol As Integer
         Dim srcRow As Integer
@@ -305,14 +305,14 @@ Partial Public Class BaseBook
 
             For Each rangeNode In nodes
 
-                parentElement = CType(rangeNode.ParentNode, System.Xml.XmlElement)
+                parentElement = CType(rangeNode.ParentNode, Xml.XmlElement)
 
                 ' The parent's optional attributes default to 0 when absent. If either one exceeds
                 ' its counterpart, every source cell of the parent is expanded through
                 ' getParamsRng. Otherwise, the range node's own bounds are used directly.
                 If CLng(IIf(parentElement.HasAttribute(DynamicCast.SjoNkD6uV5Ubcs6P7O5(DynamicCast.pVt7PmX8gyqhQMBlsy2)), parentElement.GetAttribute(DynamicCast.m1iXxbtMMsX3swXHFs2(DynamicCast.pVt7PmX8gyqhQMBlsy2)), 0)) > CLng(parentElement.GetAttribute(DynamicCast.eJCCpo7cAIfT3Pltqf0(DynamicCast.pVt7PmX8gyqhQMBlsy2))) Or CLng(IIf(parentElement.HasAttribute(DynamicCast.VOypGkDNKXZVr7APp67(DynamicCast.pVt7PmX8gyqhQMBlsy2)), parentElement.GetAttribute(DynamicCast.x6XyukX64d8JpaLD5E6(DynamicCast.pVt7PmX8gyqhQMBlsy2)), 0)) > CLng(parentElement.GetAttribute(DynamicCast.QjLxbnnrON3b63LXh82(DynamicCast.pVt7PmX8gyqhQMBlsy2))) Then
 
-                    formatNode = CType(parentElement.ParentNode.ParentNode.SelectSingleNode(DynamicCast.ujv3rIiEipEuip3VHb7(DynamicCast.pVt7PmX8gyqhQMBlsy2) & rangeNode.GetAttribute(DynamicCast.ZCQfeKpR32nymbbtvx4(DynamicCast.pVt7PmX8gyqhQMBlsy2)) & DynamicCast.XwUoDHBC6V43YPljjE2(DynamicCast.pVt7PmX8gyqhQMBlsy2)), System.Xml.XmlElement)
+                    formatNode = CType(parentElement.ParentNode.ParentNode.SelectSingleNode(DynamicCast.ujv3rIiEipEuip3VHb7(DynamicCast.pVt7PmX8gyqhQMBlsy2) & rangeNode.GetAttribute(DynamicCast.ZCQfeKpR32nymbbtvx4(DynamicCast.pVt7PmX8gyqhQMBlsy2)) & DynamicCast.XwUoDHBC6V43YPljjE2(DynamicCast.pVt7PmX8gyqhQMBlsy2)), Xml.XmlElement)
                     With parentElement
                         rowFirst = CInt(.GetAttribute(DynamicCast.j2WVxOFOr88tDwcsYE4(DynamicCast.pVt7PmX8gyqhQMBlsy2)))
                         colFirst = CInt(.GetAttribute(DynamicCast.FkovjmLk1ZdrahCE5t6(DynamicCast.pVt7PmX8gyqhQMBlsy2)))

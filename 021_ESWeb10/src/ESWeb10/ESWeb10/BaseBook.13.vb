@@ -51,7 +51,7 @@ Namespace ESWeb10.ESWeb10
             Dim sCellId As String
             For Each oRcNode In oNodes
                 With oRcNode
-                    lTableIndex = CInt((CType(.ParentNode, System.Xml.XmlElement)).GetAttribute("i"))
+                    lTableIndex = CInt((CType(.ParentNode, Xml.XmlElement)).GetAttribute("i"))
                     lRow = CInt(.GetAttribute("y"))
                     lCol = CInt(.GetAttribute("x"))
                     sCellId = joinId(lTableIndex, lRow, lCol)
@@ -82,7 +82,7 @@ Namespace ESWeb10.ESWeb10
                 oNodes = moCsRoot.SelectNodes("//y")
                 For Each oRcNode In oNodes
                     With oRcNode
-                        lTableIndex = CInt((CType(.ParentNode, System.Xml.XmlElement)).GetAttribute("i"))
+                        lTableIndex = CInt((CType(.ParentNode, Xml.XmlElement)).GetAttribute("i"))
                         lRow = CInt(.GetAttribute("y"))
                         lCol = CInt(.GetAttribute("x"))
                         moCalculator.getNeedCalCellsByParam(lTableIndex, lRow, lCol, mhFormulaCells)
@@ -108,7 +108,6 @@ Namespace ESWeb10.ESWeb10
         ''' <remarks>使用f操作添加一行或一列时(合并工作簿调用该程序时),可能涉及到引用区域的扩大,工作表中的计算公式和图表对此非常敏感. 
         ''' 如果不是刷新,再次调用calnew时需要刷新所有 计算公式.(必须大范围调用)</remarks>
         ''' <param name="onlyCalBlank">Table的代码已经扩大了引用区域,所以判断时只用计算空行，而不用判断整表</param>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub GetNeedCalOnRCNode(ByVal oRcNode As XmlElement, Optional ByVal onlyCalBlank As Boolean = True)
 
 
@@ -163,7 +162,6 @@ Namespace ESWeb10.ESWeb10
             End With
 
         End Sub
-#End If
 
 
         ''' <summary>
@@ -238,7 +236,6 @@ Namespace ESWeb10.ESWeb10
 
 #End Region
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub CalFormulas()
             ' With no collected cells the calculator is not called, and mhResult is unchanged.
             If mhFormulaCells.Count = 0 Then Exit Sub
@@ -247,14 +244,12 @@ Namespace ESWeb10.ESWeb10
             ' cells.
             mhFormulaCells.Clear()
         End Sub
-#End If
 
         ''' <summary>
         ''' 在保存之前,根据FormulaExt 中的自动编码规则，创建Id, 然后计算有关的计算公式和规则
         ''' </summary>
         ''' <param name="resArrV"></param>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub CalFormulasOnAutoIdsBeforeSave(ByRef resArrV As System.Collections.ArrayList)
             ' Read-only books never get automatic IDs, and resArrV is left untouched.
             If BookProp.IsReadOnly Then Exit Sub
@@ -300,10 +295,8 @@ Namespace ESWeb10.ESWeb10
             ' calculated.
             resArrV = Me.ArrVResult
         End Sub
-#End If
 
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Sub ApplyRulesOnAutoIdsBeforeSave()
             If BookProp.IsReadOnly Then Exit Sub
             InitExtData()
@@ -334,7 +327,6 @@ Namespace ESWeb10.ESWeb10
             '设置Cell值,并且计算有关规则
             Me.smartParseAndSetCellValue(sCreatedAutoIds, False, True, True, False, False)
         End Sub
-#End If
 
 
         Private Sub LoadTables()
@@ -399,8 +391,8 @@ Namespace ESWeb10.ESWeb10
             ' has already been loaded.
             If VdVSf7VBOK IsNot Nothing Then Exit Sub
             '首先载入和工作簿有关的所有触发规则信息
-            Dim rtFilter As CESType_FilterRule
-            rtFilter = New CESType_FilterRule
+            Dim rtFilter As CESCoreWSFace.CESType_FilterRule
+            rtFilter = New CESCoreWSFace.CESType_FilterRule
             rtFilter.rtIds = Me.sgWSKCfx6A.RtId
             rtFilter.RuleType = CStr(xlFormulaType_FsOtherRule0Tr)
             ' The workflow filter is applied only for a positive wftId. Otherwise rules for all
@@ -410,9 +402,9 @@ Namespace ESWeb10.ESWeb10
 
             ' A fresh filter is built so that RuleType and Op from the first query do not carry
             ' over.
-            rtFilter = New CESType_FilterRule
+            rtFilter = New CESCoreWSFace.CESType_FilterRule
             rtFilter.rtIds = Me.sgWSKCfx6A.RtId
-            rtFilter.RuleType = CStr(Enum_RuleType.eRuleInsDetail)
+            rtFilter.RuleType = CStr(CESCoreWSFace.CESEnum_RuleType.esRuleInsDetailRule3)
             rtFilter.Op = CStr(CESCoreWSFace.CESEnum_RuleIDRtOp_Ins)
             If Me.sgWSKCfx6A.wftId > 0 Then rtFilter.wftId = Me.sgWSKCfx6A.wftId
             EJaSNdGJVJ = SimpleQry.GetRuleInsDetails(rtFilter, Me.UdiSM0F8q5.m_stateForEsCore3)

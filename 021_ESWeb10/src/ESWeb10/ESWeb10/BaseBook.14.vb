@@ -327,7 +327,6 @@ Namespace ESWeb10.ESWeb10
         ''' <param name="rngLimit">仅仅上传某一行的记录</param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Public Function xl_2_localDb(Optional ByVal detailTabs As String = "",
                                      Optional ByVal hasMatchRng As Boolean = False,
                                      Optional ByRef rngLimit As xlRng = Nothing) As Boolean
@@ -381,7 +380,6 @@ Label_Err:
             End If
             Resume Label_Exit
         End Function
-#End If
 
         Friend Function Update1LnrTableForValScp(ByVal tb As xlTable, Optional ByVal sc As String = "") As Boolean
 

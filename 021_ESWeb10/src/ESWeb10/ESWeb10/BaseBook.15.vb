@@ -270,7 +270,7 @@ errH:
                         c0 = True
                     End If
 
-                    FormatValue(fv, ft, bb, c0, CESEnum_TimeFmt.DateOrTime)
+                    FormatValue(fv, ft, bb, c0, CESEnum_TimeFmt.Format_0)
                     oVals(ii - 1) = fv
                 Next
                 ' bb is only ever cleared, so a record is written when at least one of its fields
@@ -383,7 +383,7 @@ errH:
                     bOk = True
                     fldValue = CType(cols(cellRange.c1 + c - 1), Hashtable)(cfI84dsoo5(45514))
                     ' bfixTime is False here, so a numeric zero counts as data in cell tables.
-                    FormatValue(fldValue, fldType, bOk, False, CESEnum_TimeFmt.DateOrTime)
+                    FormatValue(fldValue, fldType, bOk, False, CESEnum_TimeFmt.Format_0)
                     If Not bOk Then
                         drecs.SetText(0, cfI84dsoo5(45520), sgWSKCfx6A.kk, False, False)
                         ' Positions are 1-based within the field's range; for example, the cell at
@@ -412,7 +412,7 @@ errH:
         Private Sub FormatValue(ByRef c As Object, ByVal fldType As CESEnum_BaseType _
                               , Optional ByRef bEmpty As Boolean = False _
                               , Optional ByVal bfixTime As Boolean = True _
-                              , Optional ByVal datefmt As CESEnum_TimeFmt = CESEnum_TimeFmt.DateOrTime)
+                              , Optional ByVal datefmt As CESEnum_TimeFmt = CESEnum_TimeFmt.Format_0)
             If IsError(c) Then c = ""
             Dim isok As Boolean
             ' Comparing a non-string value can throw; the error is swallowed, and the value keeps

@@ -10,12 +10,8 @@ Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
     Dim sgWSKCfx6A As BookProp '工作簿属性
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As ArrayList '所有sheet的values内容
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public mhResult As Hashtable
-#End If
     Private DhDSLOYbDl As ErrInfo      '错误
     Private UdiSM0F8q5 As connInfo ''连接参数
 
@@ -259,7 +255,6 @@ Partial Public Class BaseBook
     End Sub
 
     ''检查非空值
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ValidNotNull_(ByRef bIsValid As Boolean, ByRef SheetNo As Integer, ByRef errSpec As ArrayList) As Boolean
         Dim t As xlTable, sNotNullPrompt As String
         sNotNullPrompt = ""
@@ -315,7 +310,6 @@ ErrHandler:
         q95SIVDCjU(DhDSLOYbDl, Err.Number, Err.Description, "ValidNotNull_")
         Return False
     End Function
-#End If
 
     '当全表所有行通过下拉条件生成，
     '应该验证下是否全部行都没有值，这样才不被视为非空

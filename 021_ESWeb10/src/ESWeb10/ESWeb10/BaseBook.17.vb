@@ -147,11 +147,11 @@ Partial Public Class BaseBook
 	Friend Sub ClearFlds(ByRef skipFlds As Dictionary(Of String, Integer), _
 			ByRef xlTab As xlTable, _
 			ByVal fldNames As String, _
-			Optional ByVal fillOp As Enum_RuleFillOp = Enum_RuleFillOp.esFillOpSetVal, _
+			Optional ByVal fillOp As Enum_RuleFillOp = Enum_RuleFillOp.None, _
 			Optional ByVal bInRng As Boolean = False, _
 			Optional ByRef inRng As xlRng = Nothing, _
 			Optional ByVal startIdx As Integer = 1, _
-			Optional ByVal tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.byRow, _
+			Optional ByVal tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.stROW, _
 			Optional ByVal bClearEmpty As Boolean = False, _
 			Optional ByVal ruleName As String = "")
 		Dim names As Object
@@ -163,7 +163,7 @@ Partial Public Class BaseBook
 		names = Split(fldNames, ",")
 		' Values are cleared only when fillOp is None, or AddRows with bClearEmpty. Any other fill
 		' op keeps values and only rewrites cells.
-		If fillOp <> Enum_RuleFillOp.esFillOpSetVal AndAlso (fillOp <> Enum_RuleFillOp.AddRows OrElse Not bClearEmpty) Then
+		If fillOp <> Enum_RuleFillOp.None AndAlso (fillOp <> Enum_RuleFillOp.AddRows OrElse Not bClearEmpty) Then
 			clearFlag = 0
 		Else
 			clearFlag = 1
@@ -183,7 +183,7 @@ Partial Public Class BaseBook
 					' inRng is intersected only along the directions the table grows, rows for
 					' stROW, columns for stCOL, both for stCoReck.
 					If bInRng Then
-						If xlTab.Style = CESEnum_TabStyle.byRow Then
+						If xlTab.Style = CESEnum_TabStyle.stROW Then
 							rng.r1 = Math.Max(rng.r1, inRng.r1)
 							rng.r2 = Math.Min(rng.r2, inRng.r2)
 						ElseIf xlTab.Style = CESEnum_TabStyle.stCOL Then
@@ -199,7 +199,7 @@ Partial Public Class BaseBook
 						' Skips the leading startIdx - 1 entries, e.g. r1 = 5 with startIdx = 3
 						' clears from row 7. AddRows and CopyFld always clear the whole range.
 						If startIdx > 1 AndAlso Not fillOp = Enum_RuleFillOp.AddRows And Not fillOp = Enum_RuleFillOp.CopyFld Then
-							If xlTab.Style = CESEnum_TabStyle.byRow Or (xlTab.Style = CESEnum_TabStyle.stCoReck And tabStyle = CESEnum_TabStyle.stROW) Then
+							If xlTab.Style = CESEnum_TabStyle.stROW Or (xlTab.Style = CESEnum_TabStyle.stCoReck And tabStyle = CESEnum_TabStyle.stROW) Then
 								rng.r1 = rng.r1 + startIdx - 1
 							ElseIf xlTab.Style = CESEnum_TabStyle.stCOL Or (xlTab.Style = CESEnum_TabStyle.stCoReck And tabStyle = CESEnum_TabStyle.stCOL) Then
 								rng.c1 = rng.c1 + startIdx - 1
@@ -233,7 +233,7 @@ Partial Public Class BaseBook
 		Dim sql As String
 		xlFld = xlTab(fldName)
 		If xlTab.Style <> CESEnum_TabStyle.stNone And bInRng Then
-			If xlTab.Style = CESEnum_TabStyle.byRow Then
+			If xlTab.Style = CESEnum_TabStyle.stROW Then
 				' Converts sheet positions to one-based positions inside the field. For example,
 				' field r1 = 10 and inRng rows 12 to 14 give r 3 to 5.
 				rowFrom = Math.Max(xlFld.rng.r1, inRng.r1) - xlFld.rng.r1 + 1
@@ -336,7 +336,7 @@ Partial Public Class BaseBook
 						rowParams.SetInt(1, "r1", 1, False, Nothing)
 						cellParams.SetText(0, "getoraddtype", m_oBookProp.kk, False, False, Nothing)
 						cellParams.SetInt(1, "r1", 1, False, Nothing)
-						If bindTab.Style = CESEnum_TabStyle.byRow Then
+						If bindTab.Style = CESEnum_TabStyle.stROW Then
 							rowParams.SetInt(2, "r1", row - bindTab.rng.r1 + 1, False, Nothing)
 							m_oDBAccessor.InsertTable(tabName, rowParams, Nothing, Nothing, Nothing)
 						ElseIf bindTab.Style = CESEnum_TabStyle.stCOL Then

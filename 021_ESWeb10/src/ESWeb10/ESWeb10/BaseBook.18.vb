@@ -110,7 +110,7 @@ Partial Public Class BaseBook
         tabList = ""
         While oEnum.MoveNext()
             oEntry = oEnum.Current
-            pubfunc.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
+            PubWeb.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
             oEntry = Nothing
         End While
 
@@ -192,7 +192,7 @@ Partial Public Class BaseBook
         ' With a field list, the result is True only when one of the table's field ids is in it.
         ' Otherwise it falls through with False.
         For i = 0 To tp.Fields.Count - 1
-            If pubfunc.f_itemExists(CStr(tp.Fields.Item(i).Id), fldids, "") Then Return True
+            If PubWeb.f_itemExists(CStr(tp.Fields.Item(i).Id), fldids, "") Then Return True
         Next
 
     End Function
@@ -239,7 +239,7 @@ Partial Public Class BaseBook
         ' Hashtable order is not defined, so the group order in queryGroup can differ between
         ' calls.
         For Each item In hash.Keys
-            pubfunc.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
+            PubWeb.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
         Next
 
         qry = New cESM
@@ -292,7 +292,7 @@ Partial Public Class BaseBook
         Next
 
         For Each item In hash.Keys
-            pubfunc.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
+            PubWeb.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
         Next
         ' The list is copied before AppendBarcodeSize rewrites queryGroup by reference. The
         ' refresh below uses the list without sizes.
@@ -338,7 +338,7 @@ Partial Public Class BaseBook
             newvalue = ""
             For j = 0 To n
                 tempstr = tempstr2(j) + "$" + CStr(longth) + "x" + CStr(heigth)
-                pubfunc.f_appItemToList(tempstr, newvalue, "", True)
+                PubWeb.f_appItemToList(tempstr, newvalue, "", True)
 
             Next
             ' A key that repeats across entries makes Add throw.
@@ -382,7 +382,6 @@ Partial Public Class BaseBook
         oErr.Source = PubWeb.push(source, oErr.Source)
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function CreateRcFile(ByVal rootPath As String, ByVal saveCase As Boolean, ByRef err As String, ByVal ruleIds As String) As String
         Dim sRuleName As String = Nothing
         Dim oCasePic As ESCasePic
@@ -447,7 +446,6 @@ Partial Public Class BaseBook
         End If
         Return rcFileName
     End Function
-#End If
 End Class
 
 

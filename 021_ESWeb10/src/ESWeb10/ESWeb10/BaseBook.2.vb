@@ -235,7 +235,6 @@ Partial Public Class BaseBook
     ''' </summary>
     ''' <param name="CallOnOpenCase">只show OnOpenCase  from Func: beforeSendXmlFlow</param>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub showDataOnOpenCase_(Optional ByVal CallOnOpenCase As Boolean = False, Optional ByVal callForShowAutoId As Boolean = False, Optional ByVal callForEncode As Boolean = False, Optional ByVal callForDecode As Boolean = False)
 
         Dim ruleText As String
@@ -275,7 +274,6 @@ Partial Public Class BaseBook
             Me.A1rStFgRAH(rngNames, rngFormula, False, Nothing)
         End If
     End Sub
-#End If
 
 #End Region
 

@@ -14,9 +14,7 @@ Namespace ESWeb10.ESWeb10
         ''' Its IsReadOnly flag picks each input cell's default edit style and overrides explicit
         ''' styles in SaveInputOut.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
         Private sgWSKCfx6A As BookProp
-#End If
 #End Region
 
         ' Display information

@@ -25,13 +25,9 @@ Imports ESBA
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
     '选项
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private UdiSM0F8q5 As connInfo
-#End If
     Private Mg6Sx2cRpg As ESRtTables
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private y3ASUkfBhP As xlTables
-#End If
     Private EsoSPlnyAe As IPushResult
     Private geUSGJl3Wj As ESSignRcInfos
 
@@ -40,7 +36,7 @@ Partial Public Class BaseBook
     ''' moArrV(c)(d)(e). Changes go straight into that Hashtable, so the next reads of this cell see
     ''' them.
     ''' </summary>
-    Private Sub V6sl3QNdfU(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As System.Xml.XmlElement, Optional ByVal h As String = "00")
+    Private Sub V6sl3QNdfU(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As Xml.XmlElement, Optional ByVal h As String = "00")
         '某一个单元格属性设置
         Dim cellProps As Hashtable   '某一个单元格的set属性
         Dim fldId As String
@@ -344,7 +340,6 @@ Partial Public Class BaseBook
     ''' Only queues a sign record, keyed "k" plus the field id, with changed set. The record is
     ''' written to the database by SaveSign.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function SetSignContent(ByVal fId As Integer, ByVal rttId As Integer, ByVal SignId As Integer) As Boolean
         Dim esm As New cESM
         Me.xl_2_localDb("", False, Nothing)
@@ -361,12 +356,10 @@ Partial Public Class BaseBook
         geUSGJl3Wj.Add("k" & signInfo.RtfId.ToString, signInfo, 0)
         Return True
     End Function
-#End If
 
     ''' <summary>
     ''' The first table holding the field wins. If no table holds it, rttId is left unchanged.
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub GetRttId(ByVal rtfId As Integer, ByRef rttId As Integer)
         Dim tbl As ESRtTable
         Dim rtFld As ESRtField
@@ -380,9 +373,7 @@ Partial Public Class BaseBook
         Next
 
     End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function SaveSign() As Boolean
         ' With no sign records, nothing is saved and the result is True.
         If geUSGJl3Wj Is Nothing = False AndAlso geUSGJl3Wj.Count > 0 Then
@@ -418,7 +409,6 @@ Partial Public Class BaseBook
 
         Return True
     End Function
-#End If
 
 End Class
 End Namespace

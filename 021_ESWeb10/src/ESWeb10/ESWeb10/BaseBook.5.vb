@@ -12,9 +12,7 @@ Imports CLDBCommon
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Y2SSopIHnn As CLDBCommon.IDBAccessor
-#End If
     Private eZcSRqCkxX As Boolean
 
     Private Sub SaveKeyFieldPos(ByRef oProp_ _
@@ -319,7 +317,6 @@ Partial Public Class BaseBook
         End With
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub expandForm(ByVal insertFlag As String, ByVal insertRowNum As Integer, ByVal CopyFromRc As Integer, ByVal tNode As System.Xml.XmlElement, Optional ByVal insertBlankRow As Boolean = True, Optional ByVal CallOnOpenCase As Boolean = False)
         eZcSRqCkxX = True
         Dim bSameRc As Boolean, bMerged As Boolean
@@ -389,7 +386,6 @@ Partial Public Class BaseBook
             HY5lQ0ulgl(True, insertFlag, CInt(IIf(CopyFromRc < nMaxRc, CopyFromRc + 1, CopyFromRc)), CInt(IIf(CopyFromRc < nMaxRc, insertRowNum, insertRowNum + 1)), nSheet + 1)
         End If
     End Sub
-#End If
 
     Private Function SetMergeFields(ByVal sFlds As String, ByVal bMerge As Boolean) As Boolean
         Dim arrFlds() As String

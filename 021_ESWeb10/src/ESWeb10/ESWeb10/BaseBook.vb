@@ -68,7 +68,7 @@ Namespace ESWeb10.ESWeb10
     Private m_bNoFormatConditions As Boolean = False
     Private m_oSignRcs As ESSignRcInfos
 
-    Public Sub New(ByRef conn As connInfo, ByRef bookData As BookData, _
+    Public Sub New(ByRef conn As ESEnumGlobal.ESSCHEMAGlobal.connInfo, ByRef bookData As ESEnumGlobal.ESSCHEMAGlobal.BookData, _
                    Optional ByVal pCacheCellsChanged As Boolean = False, Optional ByVal pushResult As IPushResult = Nothing, _
                        Optional noFormatConditions As Boolean = False)
         m_oConn = conn

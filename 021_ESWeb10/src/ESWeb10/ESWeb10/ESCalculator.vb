@@ -11,7 +11,7 @@ Namespace ESWeb10.ESWeb10
     ''' arrayV(sheet - 1)(row)(col), with each cell a Hashtable. Sheet numbers in XML ids are
     ''' 1-based and arrayV indexes are 0-based.
     ''' </summary>
-    Partial Public Class ESCalculator
+    Public Class ESCalculator
         Private fmt As ESFormat
         Private ifFmt As ESFormat
         Private arrayV As ArrayList

@@ -388,8 +388,8 @@ Public Class EsFuncBook
                     If IsDBNull(strT) OrElse IsNothing(strT) Then
                         strT = ""
                     End If
-                    If Not pubfunc.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
-                        pubfunc.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
+                    If Not PubWeb.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
+                        PubWeb.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
                     End If
                     thisDLO.v.Add(strT)
                 Next
@@ -491,7 +491,7 @@ Public Class EsFuncBook
 
             ' SetFldStdInfoOnDynamic changes thisFld. Its std details are copied only when a name
             ' came back.
-            EsWebCore.SetFldStdInfoOnDynamic(thisFld, stdVal.ToString, CESEnum_StdType.Std)
+            EsWebCore.SetFldStdInfoOnDynamic(thisFld, stdVal.ToString, ES.Data.Models.CESEnum_StdType.Std)
 
             If thisFld.stdName <> "" Then
                 mia = thisFld.StdMia
@@ -615,21 +615,21 @@ Public Class EsFuncBook
         If bookProp.WiId <> "" And selectedTaskUsers = "" And strDoc <> "" Then
 
 
-            Dim xmlDoc As New System.Xml.XmlDocument
+            Dim xmlDoc As New Xml.XmlDocument
 
             Dim ls_tasksInfo As String = ""
             Dim arr_task_list As New ArrayList
             xmlDoc.LoadXml(strDoc)
 
-            Dim First_node As System.Xml.XmlElement
+            Dim First_node As Xml.XmlElement
 
             First_node = xmlDoc.DocumentElement
 
 
-            Dim TagList As System.Xml.XmlNodeList
+            Dim TagList As Xml.XmlNodeList
 
 
-            Dim oneTagInTagList As System.Xml.XmlElement
+            Dim oneTagInTagList As Xml.XmlElement
 
 
             TagList = First_node.SelectNodes(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67612))
@@ -641,7 +641,7 @@ Public Class EsFuncBook
             For lIx = 0 To lLen - 1
                 Dim selectedUserGroup As String = ""
                 Dim wftName As String = ""
-                oneTagInTagList = CType(TagList.Item(lIx), System.Xml.XmlElement)
+                oneTagInTagList = CType(TagList.Item(lIx), Xml.XmlElement)
                 Dim iNodeId As Integer = CInt(oneTagInTagList.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67624)))
                 Dim sParaKind As String = oneTagInTagList.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67632))
                 Dim isMultiFinish As Boolean = oneTagInTagList.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67644)) <> 0
@@ -661,7 +661,7 @@ Public Class EsFuncBook
                 arr_task_list.Add(selectedUsers)
                 ' Each task entry is the node id and paraKind joined by a separator.
                 Dim ls_taskInfo As String = iNodeId & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67714) & sParaKind
-                pubfunc.f_appItemToList(ls_taskInfo, ls_tasksInfo, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67720), True)
+                PubWeb.f_appItemToList(ls_taskInfo, ls_tasksInfo, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67720), True)
             Next lIx
             session(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67726)) = arr_task_list
             oRes.tasksInfo = ls_tasksInfo
@@ -787,12 +787,12 @@ lblEnd:
                             esDept.Name = esDept.Name.Replace(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68048), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68054)).Replace(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68060), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68066))
                         End If
                         strT = esDept.Id.ToString + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68072) + esDept.Name + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68078) + esDept.SuperId.ToString
-                        pubfunc.f_appItemToList(strT, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68084), True)
+                        PubWeb.f_appItemToList(strT, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68084), True)
 
                     Next
 
                     sJStr = oneUser.Id.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68090) & oneUser.Name
-                    pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68096), True)
+                    PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68096), True)
                 Next
 
             Else
@@ -810,11 +810,11 @@ lblEnd:
                             Continue For
                         End If
                         sJStr = thisRole.RoleId.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68120) & thisRole.RoleName
-                        pubfunc.f_appItemToList(sJStr, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68126), True)
+                        PubWeb.f_appItemToList(sJStr, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68126), True)
                     Next
 
                     sJStr = oneUser.Id.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68132) & oneUser.Name
-                    pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68138), True)
+                    PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68138), True)
                 Next
             End If
 
@@ -827,7 +827,7 @@ lblEnd:
                     ' A user matches when its wrapped DeptId occurs in the wrapped cls text.
                     If InStr(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68144) & cls & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68150), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68156) & oneUser.DeptId & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68162)) > 0 Then
                         sJStr = oneUser.Id.ToString() & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68168) & oneUser.Name
-                        pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68174), True)
+                        PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68174), True)
                     End If
                 Next
             Else
@@ -841,7 +841,7 @@ lblEnd:
                         oneUser = thisUsers.Item(counts)
                         If InStr(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68180) & oneUser.RoleNames & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68186), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68192) & oneRole.Name & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68198)) > 0 Then
                             sJStr = oneUser.Id.ToString() & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68204) & oneUser.Name
-                            pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68210), True)
+                            PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68210), True)
                         End If
                     Next counts
                 Next k
@@ -905,7 +905,7 @@ lblEnd:
                 Else
                     ' Fields without their own message are collected and reported in one message
                     ' at the end.
-                    pubfunc.f_appItemToList(thisFld.Title, nErrFld, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68300), True)
+                    PubWeb.f_appItemToList(thisFld.Title, nErrFld, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68300), True)
                 End If
 
             End If
@@ -956,7 +956,7 @@ lblEnd:
         Dim i As Integer
         For i = 0 To rules.Count - 1
             thisRule = rules.Item(i)
-            pubfunc.f_appItemToList(thisRule.RuleId, ruleIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68328), True)
+            PubWeb.f_appItemToList(thisRule.RuleId, ruleIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68328), True)
         Next i
         If String.IsNullOrEmpty(ruleIds) Then Return True
 
@@ -989,8 +989,8 @@ lblEnd:
     ''' </summary>
     Public Function AddRow(baseBook As BaseBook, tId As Integer) As DataAddRowToMb
         Me.esb = baseBook
-        Dim tdNode As System.Xml.XmlElement
-        tdNode = CType(Me.esb.moTsNode.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68360) & CStr(tId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68374)), System.Xml.XmlElement)
+        Dim tdNode As Xml.XmlElement
+        tdNode = CType(Me.esb.moTsNode.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68360) & CStr(tId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68374)), Xml.XmlElement)
         If tdNode Is Nothing Then
             m_err.SetError(-1, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68380), "")
             Return Nothing
@@ -1002,7 +1002,7 @@ lblEnd:
         Dim rowsToAdd As Integer
         Dim cRn As Integer
         rowsToAdd = 1
-        cRn = PubWeb.GetXmlAttrInt(CType(tdNode.FirstChild, System.Xml.XmlElement), formName & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68426), 0)
+        cRn = PubWeb.GetXmlAttrInt(CType(tdNode.FirstChild, Xml.XmlElement), formName & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68426), 0)
         Me.esb.expandForm(formName, rowsToAdd, cRn, tdNode, True, False)
         EsWebCore.SaveBookToSession(session, Me.esb)
 
@@ -1143,7 +1143,7 @@ lblEnd:
         oStr = ""
         If bApplyRules Then
             Dim stdPtr As System.Xml.XmlElement
-            stdPtr = CType(Me.esb.moTsNode.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68432) & CStr(thisRn) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68454) & CStr(thisCn) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68480) & CStr(thisCn) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68504) & CStr(thisSh) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68528) & CStr(thisSh) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68552)), System.Xml.XmlElement)
+            stdPtr = CType(Me.esb.moTsNode.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68432) & CStr(thisRn) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68454) & CStr(thisCn) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68480) & CStr(thisCn) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68504) & CStr(thisSh) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68528) & CStr(thisSh) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68552)), Xml.XmlElement)
             If stdPtr.Attributes.GetNamedItem(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68558)) IsNot Nothing Then
                 oStr = stdPtr.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68572))
             End If
@@ -1222,7 +1222,7 @@ lblEnd:
                 Dim nRuleId As String
                 Dim sheetId As String
                 Dim thisWbBook As WebBook
-                Dim tpRootNode As System.Xml.XmlElement
+                Dim tpRootNode As Xml.XmlElement
                 Dim tHis1Rule As Rules
                 ' The path includes the login session id, so each session works on its own file.
                 strTmp = System.AppDomain.CurrentDomain.BaseDirectory + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68662) + conn.m_stateForEsCore3.loginInfo.sesId
@@ -1261,7 +1261,7 @@ lblEnd:
 
         '得到数据验证项，应用数据验证
         Dim dvArr As Hashtable
-        Dim thisSheetRoot As System.Xml.XmlElement
+        Dim thisSheetRoot As Xml.XmlElement
 
         thisSheetRoot = Me.esb.moDvsAllRoot
         dvArr = New Hashtable
@@ -1791,7 +1791,7 @@ lblEnd:
         esM.Connect(conn.m_stateForEsCore3, "", conn.localDBKey)
 
         Dim wc As WebBook
-        Dim tpRoot As System.Xml.XmlElement
+        Dim tpRoot As Xml.XmlElement
         Dim rcFileErr As String
         Dim tempRcId As String
 
@@ -1825,7 +1825,7 @@ lblEnd:
         ' When the book is not left open, the current work item is added to repWiIds and a message
         ' is sent for all of them.
         If Not bLeaveBook Then
-            pubfunc.f_appItemToList(bp.WiId, repWiIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69230), True)
+            PubWeb.f_appItemToList(bp.WiId, repWiIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69230), True)
             Dim imMsg As New ImMsg
             imMsg.SendWiMsg2ESServer(conn, repWiIds)
         End If
@@ -1866,7 +1866,7 @@ lblEnd:
     ''' <summary>
     ''' Set by OpenLink and read by GetVal.
     ''' </summary>
-    Private tpRootForFuncBook As System.Xml.XmlElement
+    Private tpRootForFuncBook As Xml.XmlElement
     ''' <summary>
     ''' The book's decrypted tp XML is kept in tpRootForFuncBook for GetVal. The first link is the
     ''' default; HaveRowAndColToWb links choose one by a rule evaluated at (r, c).
@@ -1885,7 +1885,7 @@ lblEnd:
         Dim strBookId As String = ""
         Dim esm As New cESM
         esm.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
-        Dim xmlDoc As New System.Xml.XmlDocument
+        Dim xmlDoc As New Xml.XmlDocument
         xmlDoc.LoadXml(PubWeb.Decrypt(thisBookData.TpXml, PubWeb.esSec_op.Tpxml))
 
 
@@ -1995,7 +1995,7 @@ lblEnd:
                     If CInt(theLink.LinkEditMode) < 2 Then
                         vals(3, nLastPos) = 1
                         vals(4, nLastPos) = 0
-                    ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen Then
+                    ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen Then
                         vals(3, nLastPos) = 1
                         vals(4, nLastPos) = 1
                     Else
@@ -2051,7 +2051,7 @@ lblEnd:
             ' Opening an existing case needs query rights only when CheckAuth is set. Paths that
             ' may create a case need ReadRuleOp. Other modes first try CanHaveReadOp, and in that
             ' group an existing case (bExist) is always readable.
-            If theLink.LinkEditMode = CESEnum_linkOpenType.Open OrElse (theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId <> "") Then
+            If theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Open OrElse (theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId <> "") Then
                 If theLink.CheckAuth Then
                     If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_TmpAcl.QryOnly) Then
                         m_err.SetError(rm.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69384)))
@@ -2059,7 +2059,7 @@ lblEnd:
                     End If
                 End If
                 allowedToRead = True
-            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.TxzList OrElse (theLink.LinkEditMode = CESEnum_linkOpenType.Create AndAlso linkRcId = "") OrElse (theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId = "") Then
+            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.TxzList OrElse (theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Create AndAlso linkRcId = "") OrElse (theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId = "") Then
                 If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_TmpAcl.ReadRuleOp) Then
                     m_err.SetError(rm.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69398)))
                     Return Nothing
@@ -2082,20 +2082,20 @@ lblEnd:
             ' This session flag is set for every non-AutoId link before its URL is built.
             session(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69426)) = True
             withRowColInLinks = False
-            If theLink.LinkEditMode = CESEnum_linkOpenType.Open Then
+            If theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Open Then
                 openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69442), toRtId, linkRcId)
-            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.DlgViewList Then
+            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.DlgViewList Then
                 If allowedToRead Then
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69538), toRtId, linkRcId)
                 Else
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69634), toRtId, linkRcId)
                 End If
 
-            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.TxzList Then
+            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.TxzList Then
                 withRowColInLinks = getWithRowColInLinks(vals)
 
                 openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69700), toRtId, IIf(withRowColInLinks, 1, 0))
-            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.Create Then
+            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Create Then
                 If linkRcId <> "" Then
                     If allowedToRead Then
                         openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69770), toRtId, linkRcId)
@@ -2107,7 +2107,7 @@ lblEnd:
 
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69932), toRtId, IIf(withRowColInLinks, 1, 0))
                 End If
-            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen Then
+            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen Then
                 If allowedToRead Then
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70002), toRtId, linkRcId)
                 Else
@@ -2245,18 +2245,18 @@ lblEnd:
     ''' NullReferenceException. A missing field node returns the VariantType.Empty enum value, not
     ''' Nothing.
     ''' </summary>
-    Public Function GetVal(thisBookData As BookData, ByRef f As ESRtField, style As CESEnum_TabStyle, r As Long, c As Long) As Object
+    Public Function GetVal(thisBookData As BookData, ByRef f As ESRtField, style As ES.Data.Models.CESEnum_TabStyle, r As Long, c As Long) As Object
         Dim style2 As String
 
         Dim jx As Integer
         Dim zixRnIn As Long
         Dim zsCnIn As Long
-        Dim tmpNode As System.Xml.XmlElement
+        Dim tmpNode As Xml.XmlElement
         ' Sheet ids are one-based; ArrV is zero-based.
         jx = f.SheetId - 1
         zixRnIn = r
         zsCnIn = c
-        tmpNode = CType(tpRootForFuncBook.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70278) & CStr(f.Id) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70302)), System.Xml.XmlElement)
+        tmpNode = CType(tpRootForFuncBook.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70278) & CStr(f.Id) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70302)), Xml.XmlElement)
         If tmpNode Is Nothing Then
             Return VariantType.Empty
         End If
@@ -2264,15 +2264,15 @@ lblEnd:
         ' Direct fields take both row and column from the node. Tc keeps the caller's row and
         ' takes the node's column; Br does the reverse. Ex decides by the node's style attribute,
         ' treating 1 like Tc and 2 like Br.
-        If style = CESEnum_TabStyle.Direct Then
+        If style = ES.Data.Models.CESEnum_TabStyle.Direct Then
             zixRnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70308)))
             zsCnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70316)))
 
-        ElseIf style = CESEnum_TabStyle.Tc Then
+        ElseIf style = ES.Data.Models.CESEnum_TabStyle.Tc Then
             zsCnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70324)))
-        ElseIf style = CESEnum_TabStyle.Br Then
+        ElseIf style = ES.Data.Models.CESEnum_TabStyle.Br Then
             zixRnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70332)))
-        ElseIf style = CESEnum_TabStyle.Ex Then
+        ElseIf style = ES.Data.Models.CESEnum_TabStyle.Ex Then
             style2 = tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70340))
             If style2 = 1 Then
                 zsCnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70348)))

@@ -75,7 +75,7 @@ Partial Public Class EsPopList
 	End Sub
 #End If
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-	Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
+	Sub SetTpRoot(ByVal xml As Xml.XmlElement)
 		m_tpRoot = xml
 	End Sub
 #End If
@@ -682,7 +682,7 @@ Partial Public Class EsPopList
 			For i = 0 To m_stdList.CountListFld - 1
 				fld = m_stdList.ListFld(i)
 				If fld.Hidden = True Then
-					pubfunc.f_appItemToList(fld.FldName, s)
+					PubWeb.f_appItemToList(fld.FldName, s)
 				End If
 			Next
 		Catch ex As Exception

@@ -47,15 +47,15 @@ Partial Public Class EsWebCore
                                     Optional ByVal esServerName As String = "", _
                                     Optional ByVal db As String = "", _
                                     Optional ByVal verCode As String = "", _
-                                    Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.kLoginNoError) As Boolean
+                                    Optional ByRef loginErrResult As CESEnum_LoginErrResult = CESEnum_LoginErrResult.eLET_NoErr) As Boolean
 
         Dim thisRm As ResourceManager = res.ResourceManager
         Try
             Dim RepoUser As ESCal.ESUserConnRepo = New ESUserConnRepo
-            Dim ApplyConnInfo As CESTypeConnApplyInfo = New CESTypeConnApplyInfo()
-            Dim GetConnRet As CESTypeConnRet = New CESTypeConnRet()
+            Dim ApplyConnInfo As ESCal3.CESTypeConnApplyInfo = New ESCal3.CESTypeConnApplyInfo()
+            Dim GetConnRet As ESCal3.CESTypeConnRet = New ESCal3.CESTypeConnRet()
             Dim appNo As CESEnum_AppNo = CESEnum_AppNo.eAPP_WEB
-            Dim csState As CESTypeConnState
+            Dim csState As ESCal3.CESTypeConnState
 
 
             ApplyConnInfo.AppNo = appNo 'Web端
@@ -362,8 +362,8 @@ Partial Public Class EsWebCore
     ''' 根据stdId设置stdInfo
     ''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-    Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESRtFldStd
-        Dim rtSt As ESRtFldStd
+    Public Shared Function SetFldStdInfoOnDynamic(ByVal f As ESCal.ESRtField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType) As ESCal.ESRtFldStd
+        Dim rtSt As ESCal.ESRtFldStd
         If stdType = CESEnum_StdType.eESStdId Then
             rtSt = f.FldStdList.ItemById(stdNameOrId)
         Else
@@ -379,7 +379,7 @@ Partial Public Class EsWebCore
     ''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub SetFldStdInfoOnDynamic(ByVal f As xlField, ByVal stdNameOrId As String, ByVal stdType As CESEnum_StdType)
-        Dim rtSt As ESRtFldStd
+        Dim rtSt As ESCal.ESRtFldStd
         Dim i As Integer
         If stdType = CESEnum_StdType.eESStdId Then
             For i = 0 To f.m_oFldStdList.Count - 1

@@ -16,21 +16,21 @@ Partial Public Class JsonTools
     ''' 2015-04-30 重构
     ''' </history>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-    Public Shared Function Xml2Json(ByVal node As System.Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
-        Dim attrColl As System.Xml.XmlAttributeCollection = node.Attributes
+    Public Shared Function Xml2Json(ByVal node As Xml.XmlElement, Optional ByVal needESC As Boolean = True) As String
+        Dim attrColl As Xml.XmlAttributeCollection = node.Attributes
         Dim arrNodeEnum As IEnumerator
         Dim arrAttrEnum As IEnumerator = attrColl.GetEnumerator
         Dim sb As New System.Text.StringBuilder
         Dim attrName As String
         Dim attrValue As String
-        Dim nodes As System.Xml.XmlNodeList
+        Dim nodes As Xml.XmlNodeList
         Dim i As Integer
         Dim sbChild As System.Text.StringBuilder
         Dim temp As String
 
         While arrAttrEnum.MoveNext
-            attrName = CType(arrAttrEnum.Current, System.Xml.XmlAttribute).Name
-            attrValue = CType(arrAttrEnum.Current, System.Xml.XmlAttribute).Value
+            attrName = CType(arrAttrEnum.Current, Xml.XmlAttribute).Name
+            attrValue = CType(arrAttrEnum.Current, Xml.XmlAttribute).Value
             'CData标记转换为JSON不支持的字符
             If needESC Then
                 attrValue = attrValue.Replace("<![CDATA[", "\[<\[")
@@ -57,8 +57,8 @@ Partial Public Class JsonTools
             While arrNodeEnum.MoveNext
                 If sbChild.Length > 0 Then sbChild.Append(",")
 
-                If TypeOf arrNodeEnum.Current Is System.Xml.XmlText Then
-                    temp = CType(arrNodeEnum.Current, System.Xml.XmlText).Data
+                If TypeOf arrNodeEnum.Current Is Xml.XmlText Then
+                    temp = CType(arrNodeEnum.Current, Xml.XmlText).Data
                     'CData标记转换为JSON不支持的字符
                     If needESC Then
                         temp = temp.Replace("<![CDATA[", "\[<\[")
@@ -69,7 +69,7 @@ Partial Public Class JsonTools
                     sbChild.Append("{""TXT"":""").Append(temp).Append("""}")
                 Else
                     ' Any child that is not XmlText must be an XmlElement, or this cast throws.
-                    sbChild.Append(Xml2Json(DirectCast(arrNodeEnum.Current, System.Xml.XmlElement), needESC))
+                    sbChild.Append(Xml2Json(DirectCast(arrNodeEnum.Current, Xml.XmlElement), needESC))
                 End If
             End While
 

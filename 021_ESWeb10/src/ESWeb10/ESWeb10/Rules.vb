@@ -12,13 +12,9 @@ Imports ESRelativeDB10
 
 
 Namespace ESWeb10.ESWeb10
-Partial Public Class Rules
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
+Public Class Rules
     Public errNumber As Integer
-#End If
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public errDesc As String
-#End If
     '-------------------------------------------------------------------------------------
     Private mDebug As ESDebug 'For Debug method 
     Private rm As System.Resources.ResourceManager
@@ -43,9 +39,7 @@ Partial Public Class Rules
     ''' 格式 | 连接 例如 B1|cstFields, B1|cstExprr,B2|cstRange
     ''' </summary>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Const cstSplitInV As String = "#####"
-#End If
 
     ''' <summary>
     ''' g_s_rule 用于记录映射值，先保存，后exec规则,exec后及时清空
@@ -59,16 +53,13 @@ Partial Public Class Rules
     ''' </summary>
     Private Shared _RuleInsDetails As cRuleInsDetails
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New()
         chgRecalcFlds = ""
         chgClearFlds = ""
         chgRelClearFlds = ""
         chgRelClearToFlds = ""
     End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Sub New(ByVal oBaseBook As BaseBook)
         MyBase.New()
 
@@ -81,15 +72,12 @@ Partial Public Class Rules
 
 
     End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public ReadOnly Property errDescription() As String
         Get
             Return errDesc
         End Get
     End Property
-#End If
 
 
 #Region "Private Procedures"
@@ -104,14 +92,12 @@ Partial Public Class Rules
         Me.errDesc = errDesc
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Sub SetBaseBook(ByVal oBaseBook As BaseBook)
         Me.thisBook = oBaseBook
         Me.mTables = Me.thisBook.Tables
         Me.mDebug = Me.thisBook.moDebug
         _RuleInsDetails = Me.thisBook.RuleInsDetails
     End Sub
-#End If
 
 #End Region
 
@@ -135,7 +121,6 @@ Partial Public Class Rules
     ''' <param name="c2"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function Rule_Apply(useBy As String, rules As String, inputRoot As System.Xml.XmlElement,
                                thisconn As connInfo, rm As System.Resources.ResourceManager,
                                ByRef oBaseBook As BaseBook, Optional ByRef hasOps As Boolean = False, Optional ByRef expanded As Boolean = False,
@@ -205,7 +190,6 @@ Partial Public Class Rules
         Return True
 
     End Function
-#End If
 
 #Region "Rule Apply Methods"
 
@@ -241,8 +225,8 @@ Partial Public Class Rules
         Dim r2start As Integer = 1
         bEnd1 = False '是否进行了一次清空数据
         If isCheck Then '执行校验规则时，需要判断是否需要清除原数据区，如需要则进行清除
-            If s.Style <> CESEnum_TabStyle.simple And oQ.FillManner.HasMatchOp Then bEnd1 = setWorkingExAll(rng, s)
-        ElseIf isLoad And s.Style <> CESEnum_TabStyle.simple And Not oQ.FillManner.HasMatchOp And Not oQ.FillManner.FillAtTop AndAlso setWorkingExAll(rng, s) Then
+            If s.Style <> CESEnum_TabStyle.styleSingleCell And oQ.FillManner.HasMatchOp Then bEnd1 = setWorkingExAll(rng, s)
+        ElseIf isLoad And s.Style <> CESEnum_TabStyle.styleSingleCell And Not oQ.FillManner.HasMatchOp And Not oQ.FillManner.FillAtTop AndAlso setWorkingExAll(rng, s) Then
             '加载时，过滤值到表头之前需判断是否需要清除原始数据区
             '执行了清除操作，则新值从表头之后开始填充，防止原有数据被覆盖
             r2start = IIf(s.Style = CESEnum_TabStyle.styleEntry, rng.r1 - s.rng.r1 + 1, rng.c1 - s.rng.c1 + 1)
@@ -267,7 +251,7 @@ Partial Public Class Rules
             ' remaining queued rules or the cache, clear and reorder steps after the loop.
             If (oQ.FillManner.IfDelRow And s.RecNum > 2) Then  'Incase after deleting all rows, it tries to delete again...
                 expanded = True
-                If pubfunc.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
+                If PubWeb.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
                     'When the outermost subcall tries to empty a table, the parent rules could also
                     If subCall Then Return True
                 End If
@@ -311,7 +295,7 @@ Partial Public Class Rules
 
             ' Same early return after the fill. The pending trigger fields and reorders of this
             ' call are dropped.
-            If pubfunc.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
+            If PubWeb.f_itemExists(oQ.RuleId, rules, ESConst.cstMESepa) Then
                 'Return from child subcall, if any rule cleared
                 If expanded Then
                     'When a child subcall tries to empty a table, this rule stops 
@@ -359,12 +343,12 @@ NextRule:
                 ' to that rule alone.
                 If bEnd1 = False Then rng = Nothing   '调用后及时删除区域变量
                 bEnd1 = False
-                If isCheck AndAlso s.Style <> CESEnum_TabStyle.simple And oQ.FillManner.HasMatchOp Then
+                If isCheck AndAlso s.Style <> CESEnum_TabStyle.styleSingleCell And oQ.FillManner.HasMatchOp Then
                     bEnd1 = setWorkingExAll(rng, s)
                 End If
                 ' r2start keeps its offset only while consecutive rules fill the same table
                 ' without match or fill-at-top. Otherwise filling restarts at row 1.
-                If s.Style = CESEnum_TabStyle.simple Or oQ.FillManner.HasMatchOp Or oQ.FillManner.FillAtTop Or (s.LocalName <> sTab) Then
+                If s.Style = CESEnum_TabStyle.styleSingleCell Or oQ.FillManner.HasMatchOp Or oQ.FillManner.FillAtTop Or (s.LocalName <> sTab) Then
                     r2start = 1
                 End If
             Else
@@ -395,7 +379,6 @@ NextRule:
 
     End Function
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Function ExecURule(ByVal rules As String,
             ByVal ruleNames As String,
             ByVal thisconn As connInfo, ByVal rm As System.Resources.ResourceManager,
@@ -440,7 +423,7 @@ NextRule:
             If rules2.Count <> nameCount Then
                 For i = 0 To nameCount - 1
                     If Not Pubfunc.f_itemExists(rules2(i).RuleName, ruleNames, ESConst.cstMESepa) Then
-                        Call pubfunc.f_appItemToList(strNames(i), nName, ESConst.cstMESepa, True)
+                        Call PubWeb.f_appItemToList(strNames(i), nName, ESConst.cstMESepa, True)
 
                     End If
                 Next
@@ -469,7 +452,6 @@ NextRule:
         Return True
 
     End Function
-#End If
 
     Private Sub UpdateSheetTable(ByRef q As cRuleQry, ByVal b2 As Boolean, ByVal b1 As Boolean, ByVal fillingT As String,
                                   ByRef rowChanged As Dictionary(Of String, Integer), ByVal bEnd1 As Boolean, ByRef rng As xlRng, ByRef y As Integer)
@@ -538,7 +520,7 @@ NextRule:
                 Call AppendTriggerRules(PubWeb.f_setMinus(intoT, ReplaceToList, ESConst.cstMESepa), s, ag, chgRecalcFlds, chgClearFlds, chgRelClearFlds, chgRelClearToFlds)
 
                 ' Dispatch by fill kind: single cell, match on keys, or plain replace.
-                If s.Style = CESEnum_TabStyle.simple Then
+                If s.Style = CESEnum_TabStyle.styleSingleCell Then
                     thisBook.FillSingleTab(s, False, intoT, ReplaceToList, matchFld, False, q.IsNullLock, q.IsUnLock)
                 ElseIf q.FillManner.HasMatchOp Then
                     DealTabByMatch(q, rowChanged, bEnd1, rng, y, fillingT, b1)
@@ -708,14 +690,14 @@ NextRule:
                 If Not String.IsNullOrEmpty(fld.TriggerAutoId) Then
                     PubWeb.f_mergeSet(autoIdFlds, fld.TriggerAutoId, ESConst.cstMESepa)
                     ' Single-cell tables add their fields but not their table name.
-                    If oTab.Style <> CESEnum_TabStyle.simple Then
-                        pubfunc.f_appItemToList(oTab.LocalName, autoIdTabs, ESConst.cstMESepa, True)
+                    If oTab.Style <> CESEnum_TabStyle.styleSingleCell Then
+                        PubWeb.f_appItemToList(oTab.LocalName, autoIdTabs, ESConst.cstMESepa, True)
                     End If
                 End If
                 If Not String.IsNullOrEmpty(fld.TriggerEncode) Then
                     PubWeb.f_mergeSet(encodeFlds, fld.TriggerEncode, ESConst.cstMESepa)
-                    If oTab.Style <> CESEnum_TabStyle.simple Then
-                        pubfunc.f_appItemToList(oTab.LocalName, encodeTabs, ESConst.cstMESepa, True)
+                    If oTab.Style <> CESEnum_TabStyle.styleSingleCell Then
+                        PubWeb.f_appItemToList(oTab.LocalName, encodeTabs, ESConst.cstMESepa, True)
                     End If
                 End If
                 fld = Nothing
@@ -728,7 +710,7 @@ NextRule:
     Friend Function setWorkingExAll(ByRef rng As xlRng, ByRef t As xlTable) As Boolean
         ' Nothing returned from a Boolean function is False. A single-cell table or a missing
         ' range never counts as a working area.
-        If t.Style = CESEnum_TabStyle.simple Then Return Nothing
+        If t.Style = CESEnum_TabStyle.styleSingleCell Then Return Nothing
         If rng Is Nothing Then Return Nothing
 
         'setworkingcellExpanded -> workareaNull
@@ -748,8 +730,8 @@ NextRule:
 
     Private Function setWorkingCell(ByVal sheetIdx As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer,
                                     ByRef fldId As Integer, ByRef fldName As String,
-                                    Optional ByRef baseType As CESEnum_BaseType = CESEnum_BaseType.esBaseTypeString,
-                                    Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.simple) As Object
+                                    Optional ByRef baseType As CESEnum_BaseType = CESEnum_BaseType.baseString,
+                                    Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.styleSingleCell) As Object
         Dim oFld As xlField = Nothing
         Dim result As Object
         result = FindField(sheetIdx, r1, c1, r2, c2, oFld, tabStyle)
@@ -767,7 +749,7 @@ NextRule:
 
     Friend Function FindField(ByVal sheetIdx As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer,
                               ByRef oFld As xlField,
-                              Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.simple,
+                              Optional ByRef tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.styleSingleCell,
                               Optional ByRef oTab As xlTable = Nothing,
                               Optional ByRef inside As Boolean = False) As Boolean
         Dim found As Boolean = False
@@ -854,7 +836,7 @@ NextRule:
                         If oFld IsNot Nothing Then
                             ' tabFlds(sTab) is a Hashtable item passed ByRef, so VB writes the
                             ' extended list back into the Hashtable.
-                            pubfunc.f_appItemToList(fldName, tabFlds(sTab), ESConst.cstMESepa, True)
+                            PubWeb.f_appItemToList(fldName, tabFlds(sTab), ESConst.cstMESepa, True)
                         End If
                     End If
                 Next
@@ -873,7 +855,7 @@ NextRule:
                 flds = ""
                 For Each oChild As XmlElement In oNode.ChildNodes
                     If CDbl(oChild.GetAttribute("sel")) > 0 Then
-                        pubfunc.f_appItemToList("f" & oChild.GetAttribute("fld"), flds, ESConst.cstMESepa, True)
+                        PubWeb.f_appItemToList("f" & oChild.GetAttribute("fld"), flds, ESConst.cstMESepa, True)
                     End If
                 Next
                 If mTables.exists(tabName) Then
@@ -899,7 +881,7 @@ NextRule:
                             For k = 0 To n
                                 fldName = tabIds(k)
                                 If oTab(fldName) IsNot Nothing Then
-                                    pubfunc.f_appItemToList(fldName, subFlds, ESConst.cstMESepa, True)
+                                    PubWeb.f_appItemToList(fldName, subFlds, ESConst.cstMESepa, True)
                                     flds = PubWeb.f_setMinus(flds, fldName, ESConst.cstMESepa)
                                 End If
                             Next
@@ -914,8 +896,7 @@ NextRule:
         Next
     End Sub
 
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-    Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys, thisBook As BookProp, ByVal tsNode As XmlElement, ByRef OpenDoRule As String, sChangedFlds As String)
+    Public Shared Sub GetOpenDoRule_(ByRef RuleQrys As cRuleQrys, thisBook As ESCM10.BookProp, ByVal tsNode As XmlElement, ByRef OpenDoRule As String, sChangedFlds As String)
 
 
         ' The operation follows the book state: new gives caseenter, read-only gives caseread, and
@@ -929,7 +910,6 @@ NextRule:
         GetRules(OpenDoRule, sChangedFlds, tsNode)
 
     End Sub
-#End If
 
     ''' <summary>
     ''' for querryRules
@@ -942,7 +922,6 @@ NextRule:
     ''' <param name="ruleDescs"></param>
     ''' <param name="appHides"></param>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetQryRules(ByRef oRules As cRuleQrys, ByRef ruleIds As String, op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "",
                                   Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
         'select * from rules where markdeletedtime is null 
@@ -957,20 +936,19 @@ NextRule:
             ' A rule is kept when its Op list shares an item with op. Hidden rules get a resource
             ' key instead of their description.
             If PubWeb.f_hasIntersection(oRules.Item(i).Op, op) Then
-                Call pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
-                Call pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
-                Call pubfunc.f_appItemToList(CStr(r), ruleTypes)
+                Call PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
+                Call PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
+                Call PubWeb.f_appItemToList(CStr(r), ruleTypes)
                 bAppHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                Call pubfunc.f_appItemToList(CStr(bAppHide), appHides)
+                Call PubWeb.f_appItemToList(CStr(bAppHide), appHides)
                 If bAppHide = 1 Then
-                    Call pubfunc.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
+                    Call PubWeb.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
                 Else
-                    Call pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
+                    Call PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
                 End If
             End If
         Next
     End Sub
-#End If
 
     ''' <summary>
     ''' for 传统规则
@@ -983,7 +961,6 @@ NextRule:
     ''' <param name="ruleDescs"></param>
     ''' <param name="appHides"></param>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetQryRules(ByRef oRules As cRules, ByRef ruleIds As String, op As String, Optional ByRef ruleNames As String = "", Optional ByRef ruleTypes As String = "",
                                   Optional ByRef ruleDescs As String = "", Optional ByRef appHides As String = "")
         'select * from rules where markdeletedtime is null 
@@ -996,20 +973,19 @@ NextRule:
         For i = 0 To oRules.Count - 1
             r = oRules.Item(i).RuleType
             If PubWeb.f_hasIntersection(oRules.Item(i).Op, op) Then
-                Call pubfunc.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
-                Call pubfunc.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
-                Call pubfunc.f_appItemToList(CStr(r), ruleTypes)
+                Call PubWeb.f_appItemToList(oRules.Item(i).RuleId, ruleIds, ESConst.cstMESepa, True)
+                Call PubWeb.f_appItemToList(oRules.Item(i).RuleName, ruleNames, ESConst.cstMESepa, True)
+                Call PubWeb.f_appItemToList(CStr(r), ruleTypes)
                 bAppHide = IIf(oRules.Item(i).AppHide, 1, 0)
-                Call pubfunc.f_appItemToList(CStr(bAppHide), appHides)
+                Call PubWeb.f_appItemToList(CStr(bAppHide), appHides)
                 If bAppHide = 1 Then
-                    Call pubfunc.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
+                    Call PubWeb.f_appItemToList("CstBookName_RuleAppHide", ruleDescs)
                 Else
-                    Call pubfunc.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
+                    Call PubWeb.f_appItemToList(oRules.Item(i).RuleDesc, ruleDescs)
                 End If
             End If
         Next
     End Sub
-#End If
 
     ''' <summary>
     ''' 根据改动字段查找需要加载的规则
@@ -1018,7 +994,6 @@ NextRule:
     ''' <param name="sChangedFlds">字段集字符串</param>
     ''' <param name="tsRoot">元数据xmlelement</param>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Sub GetRules(ByRef rules As String, sChangedFlds As String, ByRef tsRoot As System.Xml.XmlElement)
 
         If sChangedFlds.Length > 0 Then
@@ -1029,7 +1004,7 @@ NextRule:
                 Dim s() As String = Split(sChangedFlds, "£")
                 sChangedFlds = ""
                 For i As Integer = 0 To UBound(s)
-                    Call pubfunc.f_appItemToList(Split(s(i), "=")(1), sChangedFlds, noDup:=True)
+                    Call PubWeb.f_appItemToList(Split(s(i), "=")(1), sChangedFlds, noDup:=True)
                 Next
             End If
             sChangedFlds = sChangedFlds.Replace("véÀ", "") '去掉特殊分隔符
@@ -1038,13 +1013,12 @@ NextRule:
             Dim tnList As System.Xml.XmlNodeList = tsRoot.SelectNodes("t/d/rf[@b1='" & sChangedFlds & "']")
             If tnList.Count > 0 Then
                 For Each r As System.Xml.XmlElement In tnList
-                    Call pubfunc.f_appItemToList(r.GetAttribute("v1"), rules, ESConst.cstMESepa, True)
+                    Call PubWeb.f_appItemToList(r.GetAttribute("v1"), rules, ESConst.cstMESepa, True)
                 Next
             End If
 
         End If
     End Sub
-#End If
 
 #End Region
 
@@ -1054,7 +1028,6 @@ NextRule:
     ''' the row is given. Example: "0:2.4:1" gives arrV(0)(2)(1);arrV(0)(3)(1);arrV(0)(4)(1), and
     ''' items are joined with ",".
     ''' </summary>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public Shared Function getTreeParams(ByVal params As String, ByVal arrV As ArrayList, ByVal thisR As Integer, ByVal thisC As Integer) As String
         Dim ii As Integer
         Dim sRAttrs() As String = params.Split(New Char() {","c})
@@ -1101,7 +1074,6 @@ NextRule:
         Return sr_c_r_c
 
     End Function
-#End If
 
     ''' <summary>
     ''' sIdx is 1-based. Up inserts insertNum empty rows at insertPos. Any other direction inserts

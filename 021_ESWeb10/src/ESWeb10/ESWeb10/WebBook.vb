@@ -836,9 +836,9 @@ Partial Public Class WebBook
     ''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Private Function getLinkFlds() As String
-        Dim fld As ESRtField
+        Dim fld As ESMetaObj.ESRtField
         Dim s As String = ""
-        Dim t As ESRtTable
+        Dim t As ESMetaObj.ESRtTable
         Dim tbIndex As Integer
         Dim fldIndex As Integer
 
@@ -1092,10 +1092,10 @@ Partial Public Class WebBook
         End If
 
         ' Reloads the table definitions and replaces the copy cached by InitRtCode.
-        m_newall = New ESRtTables
+        m_newall = New ESMetaObj.ESRtTables
         Dim myall As New ESRtTableRepo()
         Call myall.Connect(m_conn.m_stateForEsCore3, "", m_conn.localDBKey)
-        m_newall = myall.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
+        m_newall = myall.GetAll_Local(thisBook.RtId, CLDBCommon.DBHelper.CreateDba2Local(m_conn.localDBKey, ""))
 
         '表单辅助工具特殊处理 
         If m_newall.Count = 0 AndAlso maMenus.ContainsValue("displaynone") Then
@@ -1144,7 +1144,7 @@ Partial Public Class WebBook
         '用于返回需要写的正确的sizeflds
         Dim ChangedDict As New Dictionary(Of String, String)
         Dim params As New CLDBCommon.cESParams
-        Dim thisFldObj As ESRtField
+        Dim thisFldObj As ESMetaObj.ESRtField
 
         '对于clientAdd进来的客户端Changed域，首先进行拆分
         If Len(changedFlds) > 0 Then
@@ -1158,7 +1158,7 @@ Partial Public Class WebBook
         End If
 
         Dim arrFlds() As String
-        Dim thistable As ESRtTable
+        Dim thistable As ESMetaObj.ESRtTable
         Dim lnFld As Integer
         Dim fldIndex As Integer
 
@@ -1200,11 +1200,11 @@ Partial Public Class WebBook
                         End If
                         ' The field is listed for clearing on the detail tables below even when
                         ' the dynamic copy was skipped.
-                        pubfunc.f_appItemToList(fldName, resultV, vbTab, True)
-                        pubfunc.f_appItemToList(fldName, rdFlds, ",", True)
+                        PubWeb.f_appItemToList(fldName, resultV, vbTab, True)
+                        PubWeb.f_appItemToList(fldName, rdFlds, ",", True)
                         'hand没有复制
                         If thistable.Style = CESEnum_TabStyle.hand Then
-                            pubfunc.f_appItemToList(fldName, arrFlds(thisFldObj.HeadMark), ",", True)
+                            PubWeb.f_appItemToList(fldName, arrFlds(thisFldObj.HeadMark), ",", True)
                         End If
                     End If
                     thisFldObj = Nothing
@@ -1413,12 +1413,12 @@ Partial Public Class WebBook
     ''' all tables wins. When nothing matches, tab is left unchanged and Nothing is returned.
     ''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-    Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESRtTables, ByRef tab As ESRtTable) As ESRtField
+    Public Function GetFldObj(ByVal FldName As String, ByVal tabs As ESMetaObj.ESRtTables, ByRef tab As ESMetaObj.ESRtTable) As ESMetaObj.ESRtField
         Dim fatherFld As String = ""
         Dim ff As Boolean = False
         Dim tabIdx, fldIdx As Integer
-        Dim f_tab As ESRtTable
-        Dim f_fld As ESRtField
+        Dim f_tab As ESMetaObj.ESRtTable
+        Dim f_fld As ESMetaObj.ESRtField
         Dim thisFldName As String
         If InStr(FldName, "_") > 0 Then
             ff = True
@@ -1467,7 +1467,7 @@ Partial Public Class WebBook
         If nl.Count = 0 Then Exit Sub
 
         Dim i As Integer
-        Dim f As ESRtField
+        Dim f As ESMetaObj.ESRtField
         Dim fldNode As XmlElement
         Dim fStyle As editStyle
         Dim fFldStds As ESMetaObj.ESRtFldStds
@@ -1477,12 +1477,12 @@ Partial Public Class WebBook
             fStyle = CInt(fldNode.GetAttribute("edtstyle"))
             myfield = New ES.Field(fldNode)
             If fStyle = editStyle.dynamic Then
-                Dim myTable As ESRtTable
+                Dim myTable As ESMetaObj.ESRtTable
                 myTable = m_newall.Item(fldNode.ParentNode.Attributes.Item("tableId").Value)
                 f = myTable.Fields.Item(fldNode.GetAttribute("fieldid"))
                 fFldStds = f.FldStdList
                 For i = 0 To fFldStds.Count - 1
-                    Dim fldStd As ESRtFldStd
+                    Dim fldStd As ESMetaObj.ESRtFldStd
                     fldStd = fFldStds.Item(i)
                     If Not String.IsNullOrEmpty(fldStd.StdFilterSpec) Then
                         XMLStdFilterSpec(fldStd.StdFilterSpec, fldNode)
@@ -1490,7 +1490,7 @@ Partial Public Class WebBook
                     fldStd = Nothing
                 Next i
                 For i = 0 To fFldStds.Count - 1
-                    Dim fldStd As ESRtFldStd
+                    Dim fldStd As ESMetaObj.ESRtFldStd
                     fldStd = fFldStds.Item(i)
                     ' stdname is overwritten on each pass, so the node ends with the last
                     ' standard's name. Tree parameters are still computed once per standard.

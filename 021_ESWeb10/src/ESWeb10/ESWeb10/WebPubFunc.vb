@@ -234,10 +234,10 @@ Namespace ESWeb10.ESWeb10.inc
 		''' "". Every child node must be an element.
 		''' </summary>
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
-		Public Function getOpsHash(rcRoot As System.Xml.XmlElement) As Hashtable
-			Dim cpls As System.Xml.XmlNodeList
-			Dim cpl As System.Xml.XmlElement
-			Dim elm As System.Xml.XmlElement
+		Public Function getOpsHash(rcRoot As Xml.XmlElement) As Hashtable
+			Dim cpls As Xml.XmlNodeList
+			Dim cpl As Xml.XmlElement
+			Dim elm As Xml.XmlElement
 			Dim ht As New Hashtable
 			Dim fmly As String
 			Dim arr As ArrayList

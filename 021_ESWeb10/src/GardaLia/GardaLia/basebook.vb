@@ -4,7 +4,7 @@ Imports ES.ESCore10
 Imports System.Xml
 Imports CLDBCommon
 
-Namespace ESWeb10.ESWeb10
+Namespace GardaLia.GardaLia
 Partial Public Class BaseBook
     Private wb As BookProp
 
@@ -12,17 +12,13 @@ Partial Public Class BaseBook
     ''' 数组存所有单元格值
     ''' </summary>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moArrV As ArrayList
-#End If
 
     ''' <summary>
     ''' 存放各个工作表信息的集合
     ''' </summary>
     ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moSheetInfo As ArrayList
-#End If
 
     Private m_udtErrInfo As ErrInfo
 
@@ -262,7 +258,7 @@ Partial Public Class BaseBook
                                 rsTmp.fields("bSheetProc") <> 0, pbOnlySave, bChanged)
                 ' Only records whose cells actually changed are added to the context.
                 If bChanged Then
-                    pubfunc.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
+                    PubWeb.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
                 End If
                 rsTmp.MoveNext()
             Loop

@@ -1,4 +1,4 @@
-Namespace ESWeb10.Resources
+Namespace GardaLia.Resources
 Partial Public Class res
 
     Private Shared resourceCulture As Global.System.Globalization.CultureInfo

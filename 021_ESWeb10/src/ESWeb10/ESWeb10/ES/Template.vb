@@ -621,7 +621,7 @@ reDeclare:
                         b = If(field.rng.c1 > ROrC OrElse field.rng.c2 < ROrC, False, True)
                     End If
                     If b Then
-                        Call pubfunc.f_appItemToList(field.LocalName, fieldList, ",", True)
+                        Call PubWeb.f_appItemToList(field.LocalName, fieldList, ",", True)
                     End If
                 End If
             Next
