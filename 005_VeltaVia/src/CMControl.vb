@@ -15,8 +15,8 @@ Public Class CMControl
     ''' </summary>
     Private Shared m_fWaittingMessage As New VeltaVia.frm_WaitingMessage
 
-    Friend Shared Function InputExp(ByRef exp As String, Optional ByRef expIsFld As Boolean = False, Optional ByRef expType As Enum_ExpDataType = Enum_ExpDataType.esDTypeNone,
-                            Optional ByVal useFor As Enum_esExpUseFor = Enum_esExpUseFor.esExpUseForUnknow, Optional ByVal typeRequried As Enum_ExpDataType = Enum_ExpDataType.esDTypeNone,
+    Friend Shared Function InputExp(ByRef exp As String, Optional ByRef expIsFld As Boolean = False, Optional ByRef expType As Enum_ExpDataType = Enum_ExpDataType.None,
+                            Optional ByVal useFor As Enum_esExpUseFor = Enum_esExpUseFor.All, Optional ByVal typeRequried As Enum_ExpDataType = Enum_ExpDataType.Any,
                             Optional ByRef sourceTables As String = "", Optional ByVal hostRtId As String = "", Optional ByVal formTitle As String = "",
                             Optional ByVal createOnly As Boolean = False, Optional ByVal caxDocType As Integer = 0, Optional ByVal caxXmlStr As String = "",
                             Optional ByVal enumXml As String = "", Optional ByRef joinCond As String = "") As Boolean
@@ -165,7 +165,7 @@ Public Class CMControl
         Return rt
     End Function
 
-    Friend Shared Function EditStdClass(Optional ByRef classId As Integer = 0, Optional ByRef superId As Integer = 0, Optional ByVal stdType As CESEnum_StdType = CESEnum_StdType.unknown, Optional ByRef className As String = "") As Boolean
+    Friend Shared Function EditStdClass(Optional ByRef classId As Integer = 0, Optional ByRef superId As Integer = 0, Optional ByVal stdType As CESEnum_StdType = CESEnum_StdType.None, Optional ByRef className As String = "") As Boolean
         Dim rt As Boolean
         Dim frmUI As New VeltaVia.frmAdm_StdClass
         rt = frmUI.ShowAndReturn(classId, superId, stdType, className) = DialogResult.OK

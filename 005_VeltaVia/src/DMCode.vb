@@ -37,7 +37,7 @@ End Class
 ''' result rather than thrown.
 ''' </summary>
 Public Class DmController
-    Private m_oErr As New ESDm.CesError
+    Private m_oErr As New CesError
     Private m_oDmSetting As DmSetting
 
     Sub New(ByVal dmSetting As DmSetting)
@@ -91,7 +91,7 @@ Public Class DmController
             If Not String.IsNullOrEmpty(sCommand) Then
                 ' The command chosen for the application holds %1 as the placeholder for the file
                 ' path.
-                Call ESDm.PubFunc.RunCommand(sCommand.Replace("%1", filePath))
+                Call PubFunc.RunCommand(sCommand.Replace("%1", filePath))
             Else
                 Try
                     Process.Start(filePath)
@@ -118,7 +118,7 @@ Public Class DmController
         Dim sAppInfo As String = ""
         ' The file utility is asked about the application only when the stored type is unknown; a
         ' known type goes straight to the selection step.
-        If caxDocType = CESEnum_CaxDocType.CaxTypeUnknown Then
+        If caxDocType = CESEnum_CaxDocType.kCaxTypeUnknown Then
             '先检查文件是否属于CAD图档
             Dim sf As New CoCESFileUtilsLib_x64.CoFileUtils
             sAppInfo = sf.FileOpenas(docType)
@@ -158,7 +158,7 @@ Public Class DmController
 
         If bNeedSelect Then
             Dim frm As New frmDm_SelectOpenApp
-            Dim sDocName As String = ESDm.PubFunc.GetFileName(filePath)
+            Dim sDocName As String = PubFunc.GetFileName(filePath)
             ' The form fills caxDocType and command by reference; False means the user cancelled.
             If Not frm.ShowAndReturn(sDocName, sAppInfo, caxDocType, command) Then
                 '用户取消操作，返回false
@@ -168,7 +168,7 @@ Public Class DmController
         Return True
     End Function
 
-    Friend Function DocGetLocalPath(ByVal docId As Integer, ByRef localPath As String, Optional ByRef caxDocType As CESEnum_CaxDocType = CESEnum_CaxDocType.CaxTypeUnknown) As Boolean
+    Friend Function DocGetLocalPath(ByVal docId As Integer, ByRef localPath As String, Optional ByRef caxDocType As CESEnum_CaxDocType = CESEnum_CaxDocType.kCaxTypeUnknown) As Boolean
         Try
             m_oErr.Reset()
             Dim oDoc As New ESDm.DmDoc(g_newConnState, "")

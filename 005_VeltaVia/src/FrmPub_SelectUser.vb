@@ -307,7 +307,7 @@ Public Class FrmPub_SelectUser
                     sUlg = oRs.fields(1)
                     sDid = oRs.fields(4)
                     sTmp = sUid & "," & sUnm & "," & sDnm & "," & sUlg & "," & sDid
-                    ESDm.PubFunc.AppItemToList(sTmp, m_sSelUsers, "|", False)
+                    PubFunc.AppItemToList(sTmp, m_sSelUsers, "|", False)
                 End If
             Next
             oRs.MoveNext()

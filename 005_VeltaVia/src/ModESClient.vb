@@ -14,6 +14,35 @@ Public Declare Function SetTimer Lib "user32" (ByVal hWnd As Integer, ByVal nIDE
 '作用: 删除一个Timer
 Public Declare Function KillTimer Lib "user32" (ByVal hWnd As Integer, ByVal nIDEvent As Integer) As Integer
 
+'拼接字典的键值为列表
+Public Function JoinHash(ByRef objHash As Dictionary(Of String, String), _
+                         Optional ByVal itemSpe As String = "", _
+                         Optional ByVal keyValSpe As String = "", _
+                         Optional ByVal keyIsFirst As Boolean = False) As String
+Dim sList As String = ""
+Dim sItem As String
+Dim sKey As String
+Dim sVal As String
+    ' Each key gives one item. The value is attached only when it is non-empty, a separator is
+    ' given and it differs from the key; otherwise the key stands alone.
+    For Each sKey In objHash.Keys
+        sVal = objHash.Item(sKey)
+        If Len(sVal) > 0 And Len(keyValSpe) > 0 And Not (sKey = sVal) Then
+            ' By default the value comes first. With key "A", value "1" and separator "=", the
+            ' item is "1=A"; with keyIsFirst it is "A=1".
+            If Not keyIsFirst Then
+                sItem = sVal & keyValSpe & sKey
+            Else
+                sItem = sKey & keyValSpe & sVal
+            End If
+        Else
+            sItem = sKey
+        End If
+        Call AppItemToList(sItem, sList, itemSpe, True)
+    Next
+    JoinHash = sList
+End Function
+
 Public Function Max(ByVal l1 As Integer, ByVal l2 As Integer) As Object
     Max = IIf(l1 >= l2, l1, l2)
 End Function

@@ -352,8 +352,8 @@ errH:
     ''' 打开frmDgn_Exp编辑表达式
     ''' </summary>
     Public Function InputExp(ByRef exp As String, Optional ByRef expIsFld As Boolean = False, _
-                                    Optional ByRef expType As Enum_ExpDataType = Enum_ExpDataType.esDTypeNum, Optional ByVal useFor As Enum_esExpUseFor = Enum_esExpUseFor.esFilterOnCase, _
-                                    Optional ByVal typeRequried As Enum_ExpDataType = Enum_ExpDataType.esDTypeLogic Or Enum_ExpDataType.esDTypeNum, _
+                                    Optional ByRef expType As Enum_ExpDataType = Enum_ExpDataType.实到数, Optional ByVal useFor As Enum_esExpUseFor = Enum_esExpUseFor.基础过滤, _
+                                    Optional ByVal typeRequried As Enum_ExpDataType = Enum_ExpDataType.逻值 Or Enum_ExpDataType.实到数, _
                                     Optional ByVal sourceTables As String = "", _
                                     Optional ByVal hostRtId As String = "", _
                                     Optional ByVal formTitle As String = "", _

@@ -303,7 +303,7 @@ ErrHandle:
                             ' EditedFormattedValue includes a tick the user has not committed yet.
                             tmpPara = tmpPara & "::" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Match)), 1, 0) & "::" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Fill)), 1, 0)
                         End If
-						Call ESDm.PubFunc.AppItemToList(tmpPara, linkPara, "&", False)
+						Call PubFunc.AppItemToList(tmpPara, linkPara, "&", False)
 					End If
 				Next 
 			End With
@@ -443,7 +443,7 @@ ErrHandle:
         If cboLinkType.ItemData = Enum_LinkType.eEdCel_ToTmp_RowCol Then
             bMltSelOrder = True
             For idx = 0 To grdTmp.RowCount - 1
-                Call ESDm.PubFunc.AppItemToList(grdTmp.Text(idx, 1), tIds, ",", False)
+                Call PubFunc.AppItemToList(grdTmp.Text(idx, 1), tIds, ",", False)
             Next
 
         Else

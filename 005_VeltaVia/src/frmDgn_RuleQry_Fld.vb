@@ -71,7 +71,7 @@ Friend Class frmDgn_RuleQry_Fld
   ''' </summary>
   Public Function ShowAndReturn(ByVal sRtId As String, _
       ByRef oRule As cRuleQry, _
-      Optional ByVal objType As CESEnum_objType = CESEnum_objType.objUnknown, Optional ByVal wordParams As String = "") _
+      Optional ByVal objType As CESEnum_objType = CESEnum_objType.eCaxFile, Optional ByVal wordParams As String = "") _
       As System.Windows.Forms.DialogResult
     m_sRtId = sRtId
     m_oRule = oRule '这里传递的对象，在里面修改后，不需要返回
@@ -272,7 +272,7 @@ L1:
       arr2 = New ArrayList
       arr2.Add(New Ocx11.CboItem("", -1))
       arr2.Add(New Ocx11.CboItem(m_arrOpText(0), 0))
-      If m_iObjType = CESEnum_objType.objUnknown Then
+      If m_iObjType = CESEnum_objType.eCaxFile Then
         arr2.Add(New Ocx11.CboItem(m_arrOpText(1), 1))
         arr2.Add(New Ocx11.CboItem(m_arrOpText(4), 4))
         arr2.Add(New Ocx11.CboItem(m_arrOpText(2), 2))
@@ -595,7 +595,7 @@ L1:
   Private Sub frmDgn_RuleQry_Fld_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
     On Error GoTo L0
 
-    If m_iObjType = CESEnum_objType.objUnknown Then
+    If m_iObjType = CESEnum_objType.eCaxFile Then
       m_arrOpText(0) = ResourceControl.LoadResString(4344)
       m_arrOpText(1) = ResourceControl.LoadResString(4345)
       m_arrOpText(4) = ResourceControl.LoadResString(4346)

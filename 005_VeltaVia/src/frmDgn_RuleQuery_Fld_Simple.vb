@@ -17,7 +17,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
         eFldId = 3
     End Enum
 
-    Private m_oESTab As ESRtTable
+    Private m_oESTab As ESBaseTable.ESRtTable
     Private m_oFillSet As ESBaseFunc.ESRuleQry_FillSet 
     Private m_oOutFillSet As New ESBaseFunc.ESRuleQry_FillSet 
     Private m_sSourceTables As String = ""
@@ -33,7 +33,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
     ''' Blocks until the dialog closes. outfillSet is filled only by btnOk, so after Cancel or
     ''' closing it is an empty set.
     ''' </summary>
-    Public Function ShowAndReturn(ByVal tab As ESRtTable, _
+    Public Function ShowAndReturn(ByVal tab As ESBaseTable.ESRtTable, _
                                   ByVal fillSet As ESBaseFunc.ESRuleQry_FillSet, _
                                   ByVal sourceTables As String, _
                                   ByVal typeRequried As Enum_ExpDataType, _

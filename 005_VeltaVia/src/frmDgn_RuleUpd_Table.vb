@@ -343,7 +343,7 @@ ErrorHandler:
 				Case m_csSTByMnu ' 根据菜单过滤
 					
 					For i = 0 To iRowCount - 1
-						If ESDm.PubFunc.SetsHasIntersection(m_sRtIds, CType(.Item(i), ESDBTable).MapByRtIds, "|") Then
+						If PubFunc.SetsHasIntersection(m_sRtIds, CType(.Item(i), ESDBTable).MapByRtIds, "|") Then
                             grdTb.RowCount += 1
                             grdTb.Text(grdTb.RowCount - 1, 1) = CType(.Item(i), cPureDt).Name
                             grdTb.Text(grdTb.RowCount - 1, 2) = CType(.Item(i), ESDBTable).MapByRtIds
@@ -368,7 +368,7 @@ ErrorHandler:
 						' are tested.
 						tmpMnuPath = GetRtIdsFromMenu()
 						For i = 0 To iRowCount - 1
-							If ESDm.PubFunc.SetsHasIntersection(tmpMnuPath, CType(.Item(i), ESDBTable).MapByRtIds, "|") Then
+							If PubFunc.SetsHasIntersection(tmpMnuPath, CType(.Item(i), ESDBTable).MapByRtIds, "|") Then
                                 grdTb.RowCount += 1
                                 grdTb.Text(grdTb.RowCount - 1, 1) = CType(.Item(i), cPureDt).Name
                                 grdTb.Text(grdTb.RowCount - 1, 2) = CType(.Item(i), ESDBTable).MapByRtIds

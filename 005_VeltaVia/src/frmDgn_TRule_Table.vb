@@ -543,7 +543,7 @@ errTrap_Renamed:
 
         sMenuStr = ""
         For item = 0 To m_oMenu.Count - 1
-            ESDm.PubFunc.AppItemToList(m_oMenu.Item(item).Path, sMenuStr, ";", False)
+            PubFunc.AppItemToList(m_oMenu.Item(item).Path, sMenuStr, ";", False)
         Next
 
         tmpClassRepo = New ESTmpClassRepo
@@ -776,7 +776,7 @@ errTrap_Renamed:
                 ''临时分类-
                 For I = 0 To icount - 1
                     With dts.Item(I)
-                        If ESDm.PubFunc.SetsHasIntersection(m_sRtIds, .MapByRtIds, ",") Then
+                        If PubFunc.SetsHasIntersection(m_sRtIds, .MapByRtIds, ",") Then
                             If .Created Or .IsView Then
                                 Me.AddTable(sDtNames, .Name, CStr(.Id), 0)
                             End If
@@ -801,7 +801,7 @@ errTrap_Renamed:
                     sIds = Me.GetRtIdsFromMenu
                     For I = 0 To icount - 1
                         With dts.Item(I)
-                            If ESDm.PubFunc.SetsHasIntersection(sIds, .MapByRtIds, ",") Then
+                            If PubFunc.SetsHasIntersection(sIds, .MapByRtIds, ",") Then
                                 If .Created Or .IsView Then
                                     Me.AddTable(sDtNames, .Name, CStr(.Id), 0)
                                 End If

@@ -153,7 +153,7 @@ Imports ESEventProvider
                     If t.Style = CESEnum_TabStyle.horizontal Then
                         tNode = Me.PushTNode(t.Id, t.Name, tX)
                         s = tNode.GetAttribute(a_T)
-                        ESDm.PubFunc.AppItemToList(t.Id.ToString & ESEventProvider.ESConst.c_RuntTabFldValSrpt & f.Id.ToString, s, ESEventProvider.ESConst.c_ssprtr, False)
+                        PubFunc.AppItemToList(t.Id.ToString & ESEventProvider.ESConst.c_RuntTabFldValSrpt & f.Id.ToString, s, ESEventProvider.ESConst.c_ssprtr, False)
                         tNode.SetAttribute(a_T, s)
                     Else
                         tNode = Me.PushTNode(t.Id, t.Name, tX)
@@ -315,7 +315,7 @@ Imports ESEventProvider
                         tInfXtyp = tFldInfX.GetAttribute(a_Tps)
                     End If
 
-                    ESDm.PubFunc.AppItemToList(destFieldX.LocalName, tInfXtyp, c_ssprtr, False)
+                    PubFunc.AppItemToList(destFieldX.LocalName, tInfXtyp, c_ssprtr, False)
 
                     tFldInfX.SetAttribute(a_Tps, tInfXtyp)
 
@@ -367,7 +367,7 @@ Imports ESEventProvider
                 Dim tNam = destTab.LocalName
                 If hChangedFldsOnDestTabs.ContainsKey(tNam) Then
                     tInfXtyp = hChangedFldsOnDestTabs(tNam)
-                    ESDm.PubFunc.AppItemToList(destFieldX.LocalName, tInfXtyp, c_ssprtr, False)
+                    PubFunc.AppItemToList(destFieldX.LocalName, tInfXtyp, c_ssprtr, False)
                     hChangedFldsOnDestTabs(tNam) = tInfXtyp
                 Else
                     hChangedFldsOnDestTabs.Add(tNam, destFieldX.LocalName)
@@ -412,7 +412,7 @@ Imports ESEventProvider
                     Else
                         bVal = xlfNode.GetAttribute(a_V)
                     End If
-                    ESDm.PubFunc.AppItemToList("此处将可能存在逗号的我们要先转换一下标记" & bVal & "此处将可能存在逗号的我们要先转换一下标记", s2, c_ssprtr, True)
+                    PubFunc.AppItemToList("此处将可能存在逗号的我们要先转换一下标记" & bVal & "此处将可能存在逗号的我们要先转换一下标记", s2, c_ssprtr, True)
                 Next
 
                 m_oDba.ExecSql(sql & " WHERE " & s2 & " AND n1=" & kkLit & " AND n0=" & j, c, Nothing, False, Nothing)

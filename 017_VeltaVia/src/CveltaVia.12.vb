@@ -418,8 +418,8 @@ ErrHand:
                 Dim oXlFld As XlField = oActT("CO" & space(1))
                 If Not (oFld Is Nothing) AndAlso Not (oXlFld Is Nothing) AndAlso oXlFld.Status = True Then
                     '只取有效字段
-                    ESDm.PubFunc.AppItemToList(collec(iListIdx), flID, , False)
-                    ESDm.PubFunc.AppItemToList(arrTmp(0), FldStr, REC_SEPARATE, True)
+                    PubFunc.AppItemToList(collec(iListIdx), flID, , False)
+                    PubFunc.AppItemToList(arrTmp(0), FldStr, REC_SEPARATE, True)
                 End If
             Next
         End If
@@ -465,7 +465,7 @@ ErrHand:
         For i As Integer = 0 To UBound(listCollection)
             Dim vArrayFld() As String = Split(listCollection(i), FLDITM_SEPARATE)
             '向表中与控件绑定的单元格中填充内容
-            ESDm.PubFunc.AppItemToList("CO" & vArrayFld(1), strFldId, , False)
+            PubFunc.AppItemToList("CO" & vArrayFld(1), strFldId, , False)
 
             '如果hwm多值赋值
             Dim vArrayStr() As String = Split(vArrayFld(0), FLDVAL_SEPARATE)
@@ -474,7 +474,7 @@ ErrHand:
             If UBound(vArrayStr) = 1 Then
                 If CDbl(vArrayStr(1)) = 1.0 Then
                     '对中间表附父值得ID
-                    ESDm.PubFunc.AppItemToList("CO" & vArrayFld(1), strDefaultId, , False)
+                    PubFunc.AppItemToList("CO" & vArrayFld(1), strDefaultId, , False)
                 End If
             End If
         Next
@@ -611,7 +611,7 @@ ErrHand:
         ' aligned for FillFld.
         For i As Integer = 0 To 9
             If oActF.m_oFldIdBinds.Item(i).BindRtfId <> 0 Then
-                ESDm.PubFunc.AppItemToList("CO" & oActF.m_oFldIdBinds.Item(i).BindRtfId, strAllInfoCollection, , False)
+                PubFunc.AppItemToList("CO" & oActF.m_oFldIdBinds.Item(i).BindRtfId, strAllInfoCollection, , False)
                 valueArr(tem, 0) = myMutiHashTable(i)
                 tem = tem + 1
             End If

@@ -172,7 +172,7 @@ ErrHandle:
         If Not g_oEMnew.BackWorkItem(oCsBk.WiId, strSubject, oCsBk.RcId, oCsBk.RtId, oCsBk.KK, strMsgBody) Then
             Throw (New Exception("发送信息时出错，错误号：" & g_oEMnew.ErrNumber & "，错误描述：" & g_oEMnew.ErrDescription))
         End If
-        ESDm.PubFunc.AppItemToList(oCsBk.WiId, strSubject, "1", False) '将退件人员加入到快捷通讯录中
+        PubFunc.AppItemToList(oCsBk.WiId, strSubject, "1", False) '将退件人员加入到快捷通讯录中
 
         If strSubject <> "" Then
             m_ClientEvent.MesSpecOperator(CESEnum_IMesop.EMesBackMsg, , , , strSubject, strMsgBody)

@@ -133,7 +133,7 @@ Partial Public Class CveltaVia
         End If
         Dim bookExt As String = GetExp(oBook.FileFormat)
         Dim fileDir As String = root.GetAttribute("TemFileSaveDir")
-        ESDm.PubFunc.AppendPathSplitChar(fileDir)
+        PubFunc.AppendPathSplitChar(fileDir)
         Dim file As String = fileDir & caseNames & ".ESCASE" & bookExt
         If My.Computer.FileSystem.FileExists(file) Then
             ' An existing file gets the suffix num - 1, so num = 2 gives "_1".

@@ -3,7 +3,7 @@ Option Explicit On
 
 Partial Public Class CveltaVia
 
-    Public Event onCloseExcel()
+    Public Event onCloseExcel As onCloseExcelEventHandler
 
     Private m_bIsRunByVBA As Boolean
 

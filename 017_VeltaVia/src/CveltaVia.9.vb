@@ -424,7 +424,7 @@ Partial Public Class CveltaVia
                 End If
                 If Not temporary Then
 
-                    ESDm.PubFunc.AppItemToList(WiId1, sCurrentEvents, ACT_CASE_NEXTNEW, False)
+                    PubFunc.AppItemToList(WiId1, sCurrentEvents, ACT_CASE_NEXTNEW, False)
                     ' Status-change events go out only when Save or AppItemToList left some.
                     If sCurrentEvents <> "" Then
                         m_ClientEvent.DealLCommand(CESEnum_IMesop.eStatusChange, , , , sCurrentEvents)

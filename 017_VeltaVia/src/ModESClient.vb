@@ -25,7 +25,7 @@ Partial Module ModESClient
     ''' </summary>
     ''' <param name="conn"></param>
     ''' <remarks></remarks>
-    Public Sub OpenEventsConnect(conn As CESTypeConnState)
+    Public Sub OpenEventsConnect(conn As newConnStr)
         gdb.g_newConnState = conn
         '记录最后一次登录用户的信息
 

@@ -39,10 +39,10 @@ Module ModMain_CBase
                         dtF = t.Fields(i)
                     Case 1
                         If dsF Is Nothing Then dsF = t.Fields(i)
-                        ESDm.PubFunc.AppItemToList(i, slHead1)
+                        PubFunc.AppItemToList(i, slHead1)
                     Case 2
                         If ddF Is Nothing Then ddF = t.Fields(i)
-                        ESDm.PubFunc.AppItemToList(i, slHead2)
+                        PubFunc.AppItemToList(i, slHead2)
                 End Select
             Next
         Else
@@ -183,7 +183,7 @@ Module ModMain_CBase
                 Do Until rst.eof
                     sMessage1 = CStr(rst.Fields("cRtId")) & ResourceControl.LoadResString(1068) & CStr(rst.Fields("cName")) & "，"
                     sMessage2 = CStr(rst.Fields("cRfRt")) & "，" & CStr(rst.Fields("cCfCt"))
-                    slError = ESDm.PubFunc.AppItemToList(sMessage1 & sMessage2, slError, ";")
+                    slError = PubFunc.AppItemToList(sMessage1 & sMessage2, slError, ";")
                     rst.MoveNext()
                 Loop
                 sMessage = ResourceControl.LoadResString(1066) & ResourceControl.LoadResString(36802) & slError

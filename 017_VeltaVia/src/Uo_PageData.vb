@@ -284,12 +284,12 @@ Public Class Uo_PageData
         m_iRnColIdx = rnColIdx
         Dim s As String = m_sPicCols
         '添加链接列,多文件列 ,取数指标列
-        ESDm.PubFunc.AppItemToList(m_sLinkCols, s, ",", False)
-        ESDm.PubFunc.AppItemToList(m_sMultiFileCols, s, ";", False)
+        PubFunc.AppItemToList(m_sLinkCols, s, ",", False)
+        PubFunc.AppItemToList(m_sMultiFileCols, s, ";", False)
         If m_sFldLinkCols <> "" Then
             ' m_sFldLinkCols is split on "|", and its second part lists the column numbers. A
             ' value with no "|" would fail here.
-            ESDm.PubFunc.AppItemToList(m_sFldLinkCols.Split("|")(1), s, ",", False)
+            PubFunc.AppItemToList(m_sFldLinkCols.Split("|")(1), s, ",", False)
         End If
 
         ' Picture, link, multi-file and field-link columns are made editable.
@@ -529,7 +529,7 @@ quit:
                 hadJump = True
             End If
             Dim filemd As String = ""
-            Dim idx As Integer = ESDm.PubFunc.ItemExistsIndex(grdDetail.RealColumnIndex(e.ColumnIndex), m_sLinkCols, ",")
+            Dim idx As Integer = PubFunc.ItemExistsIndex(grdDetail.RealColumnIndex(e.ColumnIndex), m_sLinkCols, ",")
             ' For link and multi-file cells, the cell now shows the link number, so the original
             ' value is looked up in m_hLinkNo by row Guid and column. Picture cells use the cell
             ' text directly.
@@ -631,7 +631,7 @@ quit:
 
         Dim rid As String, cid As String
         If style = CESEnum_PicOrLink.ELink Then
-            Dim idx As Integer = ESDm.PubFunc.ItemExistsIndex(CStr(e.ColumnIndex + 1), m_sLinkCols, ",")
+            Dim idx As Integer = PubFunc.ItemExistsIndex(CStr(e.ColumnIndex + 1), m_sLinkCols, ",")
             If m_arrLinkNos IsNot Nothing AndAlso idx <> -1 Then
                 rid = grdDetail.Text(e.RowIndex, LS(196890))
                 cid = grdDetail.RealColumnIndex(e.ColumnIndex)

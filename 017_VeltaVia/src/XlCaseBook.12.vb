@@ -317,7 +317,7 @@ Partial Class XlCaseBook
                 oXlFld.CtlType = CESxlEnum_ctlType.eXlHidden
                 ' Only photo fields are recorded in m_sHiddenFlds.
                 If oXlFld.BaseType = ESCore2.CESEnum_BaseType.eBTPhoto Then
-                    ESDm.PubFunc.AppItemToList(vTabFld(j), Me.m_sHiddenFlds, C_STR_LINK_DOU, False)
+                    PubFunc.AppItemToList(vTabFld(j), Me.m_sHiddenFlds, C_STR_LINK_DOU, False)
                 End If
 
                 oXlFld = Nothing

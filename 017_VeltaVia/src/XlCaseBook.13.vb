@@ -171,7 +171,7 @@ Partial Friend Class XlCaseBook : Inherits XlBook
             ' Duplicate source ids merge, so 1%#%3,1%#%5 leaves key "1" holding both targets.
             If hTab.ContainsKey(strSrcId) Then
                 Dim sTrgIds As String = hTab(strSrcId)
-                ESDm.PubFunc.AppItemToList(strTrgId, sTrgIds)
+                PubFunc.AppItemToList(strTrgId, sTrgIds)
                 hTab(strSrcId) = sTrgIds
             Else
                 hTab.Add(strSrcId, strTrgId)

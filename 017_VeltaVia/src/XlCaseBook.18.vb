@@ -274,7 +274,7 @@ Partial Friend Class XlCaseBook
                 While Not rs.eof
                     picPath = rs.Fields(0, "")
                     If Not String.IsNullOrEmpty(picPath) AndAlso Not System.IO.File.Exists(picPath) Then
-                        ESDm.PubFunc.AppItemToList(picPath, notExistPics, ",", False)
+                        PubFunc.AppItemToList(picPath, notExistPics, ",", False)
                     End If
                     rs.MoveNext()
                 End While

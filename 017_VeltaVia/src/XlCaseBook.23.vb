@@ -203,23 +203,23 @@ Partial Friend Class XlCaseBook
                             End Using
                         End If
                         If fd.BaseType = CESEnum_BaseType.att Then
-                            ESDm.PubFunc.AppItemToList(CStr(fd.fldId), strTuPianFlds)
+                            PubFunc.AppItemToList(CStr(fd.fldId), strTuPianFlds)
                         ElseIf fd.BaseType = CESEnum_BaseType.picture Then
-                            ESDm.PubFunc.AppItemToList(CStr(fd.fldId), strDiMiaoFlds)
+                            PubFunc.AppItemToList(CStr(fd.fldId), strDiMiaoFlds)
                         Else
                             '@desp 记录标识字段
                             If fd.FldSpecial Then
-                                ESDm.PubFunc.AppItemToList(CStr(fd.fldId), strBiaoShenFlds)
+                                PubFunc.AppItemToList(CStr(fd.fldId), strBiaoShenFlds)
                             End If
                             ' Attachment and picture fields stay out of strFlds, so the row copy
                             ' below never includes them.
-                            ESDm.PubFunc.AppItemToList(fd.LocalName, strFlds)
+                            PubFunc.AppItemToList(fd.LocalName, strFlds)
                         End If
 
 
                         ' Every retained field, attachments included, is reported back through
                         ' changedFlds.
-                        ESDm.PubFunc.AppItemToList(fd.LocalName, strFlds_Hd)
+                        PubFunc.AppItemToList(fd.LocalName, strFlds_Hd)
                     End If
                     fd = Nothing
                 Next
@@ -245,7 +245,7 @@ Partial Friend Class XlCaseBook
 
                         Dim strOld As String
                         strOld = changedFldsHash.Item(sTblN)
-                        ESDm.PubFunc.MergeSet(strOld, strFlds_Hd)
+                        PubFunc.MergeSet(strOld, strFlds_Hd)
 
                         changedFldsHash.Item(sTblN) = strOld
                     Else

@@ -151,7 +151,7 @@ L1:
             If ruleList.Count <> nrules Then
                 For ik = 0 To nrules - 1
                     If Not ruleList.ContainsKey(arrRules(ik)) Then
-                        ESDm.PubFunc.AppItemToList(arrRules(ik), NoIdx, Chr(1), False)
+                        PubFunc.AppItemToList(arrRules(ik), NoIdx, Chr(1), False)
                     End If
                 Next
             End If
@@ -257,7 +257,7 @@ L1:
             If oFrm.ShowDialog(Nothing) = DialogResult.OK Then
                 Dim clienPath As String = oFrm.DirectoryPath
                 For Each filename As String In files
-                    File.Copy(filename, clienPath & er1bJTx417qFmiRA5k.e0je9nixPIJOcbKlXA.eZ4PBJm4t(&H39FD0) & ESDm.PubFunc.GetFileName(filename), True)
+                    File.Copy(filename, clienPath & er1bJTx417qFmiRA5k.e0je9nixPIJOcbKlXA.eZ4PBJm4t(&H39FD0) & PubFunc.GetFileName(filename), True)
                 Next
             End If
         Catch ex As Exception

@@ -130,28 +130,28 @@ Partial Friend Class XlCaseBook
 
                     Select Case xlTable.Style
                         Case CESEnum_TabStyle.simple
-                            ESDm.PubFunc.AppItemToList(t_Field.LocalName & ":" & t_hasNodeData(t_Field.FldName), t_sSens2TabName, ";", True)
+                            PubFunc.AppItemToList(t_Field.LocalName & ":" & t_hasNodeData(t_Field.FldName), t_sSens2TabName, ";", True)
 
                         Case CESEnum_TabStyle.byRow, CESEnum_TabStyle.byCol
                             ''一维表多行的，取顺序一致sen_fld、sen_nv
-                            ESDm.PubFunc.AppItemToList(t_Field.LocalName, t_sSenFld, ",", False)
+                            PubFunc.AppItemToList(t_Field.LocalName, t_sSenFld, ",", False)
                             t_senArr = t_hasNodeData(t_Field.FldName)
                             For iSen As Integer = 0 To t_fldNum - 1
                                 If iSen > UBound(t_senArr) Then
-                                    ESDm.PubFunc.AppItemToList(":", t_sSenVls(iSen), ";", True)
+                                    PubFunc.AppItemToList(":", t_sSenVls(iSen), ";", True)
                                 Else
-                                    ESDm.PubFunc.AppItemToList("(" & t_senArr(iSen) & "):", t_sSenVls(iSen), ";", True)
+                                    PubFunc.AppItemToList("(" & t_senArr(iSen) & "):", t_sSenVls(iSen), ";", True)
                                 End If
                             Next
 
                         Case CESEnum_TabStyle.cross
-                            ESDm.PubFunc.AppItemToList(t_Field.LocalName, t_sSenFld, ",", False)
+                            PubFunc.AppItemToList(t_Field.LocalName, t_sSenFld, ",", False)
                             t_senArr = t_hasNodeData(t_Field.FldName)
                             For iSen As Integer = 0 To iRow * iCol - 1
                                 If iSen > UBound(t_senArr) Then
-                                    ESDm.PubFunc.AppItemToList(":", t_sSenVls(iSen), ";", True)
+                                    PubFunc.AppItemToList(":", t_sSenVls(iSen), ";", True)
                                 Else
-                                    ESDm.PubFunc.AppItemToList("(" & t_senArr(iSen) & "):", t_sSenVls(iSen), ";", True)
+                                    PubFunc.AppItemToList("(" & t_senArr(iSen) & "):", t_sSenVls(iSen), ";", True)
                                 End If
                             Next
                     End Select
@@ -189,8 +189,8 @@ Partial Friend Class XlCaseBook
                         '对多行表进行拆分并插入
                         '多行的去掉重复字段值的排序
                         For iSen As Integer = 0 To t_sSenVls.Length - 1
-                            ESDm.PubFunc.AppItemToList("fields,${_ka}]）", t_sSenFld, ",", False)
-                            ESDm.PubFunc.AppItemToList(CStr(IIf(t_bIsSplit, "（insert into ${_mt_tb}_sen(", "（insert into ${_tm_tb}_sen(")), t_sSenFld, ",", False)
+                            PubFunc.AppItemToList("fields,${_ka}]）", t_sSenFld, ",", False)
+                            PubFunc.AppItemToList(CStr(IIf(t_bIsSplit, "（insert into ${_mt_tb}_sen(", "（insert into ${_tm_tb}_sen(")), t_sSenFld, ",", False)
 
                             t_sSql = "insert into ${_mt_tb}_sen(field0${_ka},field2${_ka},senv1 ${_ka} ) values(${_mv_0_}, ${_mv_2_},${_mv_1_})"
                             t_sSql = Replace(t_sSql, ESConst.NewSignString.ESMainValueExp, t_localTabName, , , CompareMethod.Text)           '可能不存在,()内的
@@ -204,7 +204,7 @@ Partial Friend Class XlCaseBook
                     Case CESEnum_TabStyle.cross
                         If Len(t_sSenFld) > 0 Then
                             For iSen As Integer = 0 To t_sSenVls.Length - 1
-                                ESDm.PubFunc.AppItemToList("fields,${_ka}]）", t_sSenFld, ",", False)
+                                PubFunc.AppItemToList("fields,${_ka}]）", t_sSenFld, ",", False)
 
                                 t_sSql = "insert into ${_mt_tb}_sen(field0${_ka},field2${_ka},senv1 ${_ka} ) values(${_mv_0_}, ${_mv_2_},${_mv_1_})"
                                 t_sSql = Replace(t_sSql, ESConst.NewSignString.ESMainValueExp, t_localTabName, , , CompareMethod.Text)
@@ -261,7 +261,7 @@ Partial Friend Class XlCaseBook
                         ErrorControl.EchoError(AppInstance.ExcelAppHwnd, t_oRtTabRepo.ErrNumber, t_oRtTabRepo.ErrDescription, "创建大交叉大表出错 ", True)
                         Return False
                     End If
-                    ESDm.PubFunc.AppItemToList(CStr(t_oRtTable.Id), t_sTabIdList, "#", False)  '为了区分Eltuser
+                    PubFunc.AppItemToList(CStr(t_oRtTable.Id), t_sTabIdList, "#", False)  '为了区分Eltuser
                 End If
             ElseIf (t_oRtTable.Style = Global.CESEnum_TabStyle.cols OrElse t_oRtTable.Style = Global.CESEnum_TabStyle.rows) Then
                 If CheckDetailTableDataNum(Me.XlTables.ItemById(t_oRtTable.Id)) = False Then
@@ -269,7 +269,7 @@ Partial Friend Class XlCaseBook
                         ErrorControl.EchoError(AppInstance.ExcelAppHwnd, t_oRtTabRepo.ErrNumber, t_oRtTabRepo.ErrDescription, "创建大明细表出错 ", True)
                         Return False
                     End If
-                    ESDm.PubFunc.AppItemToList(CStr(t_oRtTable.Id), t_sTabIdList, "#", False)  '为了区分Eltuser
+                    PubFunc.AppItemToList(CStr(t_oRtTable.Id), t_sTabIdList, "#", False)  '为了区分Eltuser
                 End If
             End If
         Next i

@@ -14,6 +14,7 @@ Imports CLESRULE
 Imports ESMbCore.MbCompile
 Partial Friend Class XlCaseBook
     Inherits XlBook
+    Private Const cstCFENHMETAFILE As Int32 = 14
 
     '' tmpProp
 

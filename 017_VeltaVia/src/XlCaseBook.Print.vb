@@ -9,9 +9,11 @@ Partial Class XlCaseBook
     ''' Excel's xlPicture format code, passed to Copy so OLE controls are copied as a picture rather
     ''' than as an object.
     ''' </summary>
+    Private Const cstXLPICTURE As Int32 = -4147
     ''' <summary>
     ''' Windows clipboard format CF_ENHMETAFILE.
     ''' </summary>
+    Private Const cstCFENHMETAFILE As Int32 = 14
 
     ''' <summary>
     ''' Writes the print-area group for each sheet's page setup into propRoot; iSh = -1 means every
@@ -74,7 +76,7 @@ Partial Class XlCaseBook
                                     .SetAttribute("r2", r2)
                                     .SetAttribute("c2", c2)
                                 End If
-                                ESDm.PubFunc.AppItemToList(r1 & "," & c1 & ";" & r2 & "," & c2, sAdd, "|", False)
+                                PubFunc.AppItemToList(r1 & "," & c1 & ";" & r2 & "," & c2, sAdd, "|", False)
                             Next
                             .SetAttribute("agadd", sAdd)
                         End If
@@ -103,14 +105,14 @@ Partial Class XlCaseBook
             oNodeList = tpRoot.SelectNodes("SHEET[@sh=""" & sh & """]")
             If oNodeList.Count > 0 Then
                 For Each oNode In oNodeList
-                    ESDm.PubFunc.AppItemToList(oNode.GetAttribute("tpshidx"), sStartCellAdd, "", False)
+                    PubFunc.AppItemToList(oNode.GetAttribute("tpshidx"), sStartCellAdd, "", False)
                 Next
             End If
         End If
         oNodeList = tpRoot.SelectNodes("SHEET[@sh=""" & "-1" & """]")
         If oNodeList.Count > 0 Then
             For Each oNode In oNodeList
-                ESDm.PubFunc.AppItemToList(oNode.GetAttribute("tpshidx"), sStartCellAdd, "", False)
+                PubFunc.AppItemToList(oNode.GetAttribute("tpshidx"), sStartCellAdd, "", False)
             Next
         End If
         ' Pruning runs only when at least one index was collected; with none, the template is left

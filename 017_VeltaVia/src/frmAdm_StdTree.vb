@@ -36,7 +36,7 @@ Public Class frmAdm_StdTree
         With m_oEsTree
             ' The name is cleaned before the uniqueness check, so the check and the save use the
             ' same name.
-            .Name = ESDm.PubFunc.ClearSpecChar(Me.txtStdName.Text)
+            .Name = PubFunc.ClearSpecChar(Me.txtStdName.Text)
             If m_oRepo.CheckUnique(m_oEsTree, sTmp) = False Then _
                 ErrorControl.RaiseError(54351, "", sTmp)
 
@@ -152,7 +152,7 @@ L1:
         Dim iTmpId1 As Integer, iTmpId2 As Integer
         Dim sTmp As String, sTmpErr As String
         Valid = False
-        If ESDm.PubFunc.ClearSpecChar(Me.txtStdName.Text) = "" Then
+        If PubFunc.ClearSpecChar(Me.txtStdName.Text) = "" Then
             Me.txtStdName.Focus()
             ErrorControl.RaiseError(54341, "")
             Exit Function
@@ -188,7 +188,7 @@ L1:
                             ' levels.
                             If Me.grd.Text(iTmpId1, 1) = Me.grd.Text(iTmpId2, 1) Then ErrorControl.RaiseError(IIf(iTmpId1 = 1, 54346, 54347), "")
                         Next
-                        ESDm.PubFunc.AppItemToList(sTmpErr, sTmp, cstFindString, False)
+                        PubFunc.AppItemToList(sTmpErr, sTmp, cstFindString, False)
                     Next
                 End If
 

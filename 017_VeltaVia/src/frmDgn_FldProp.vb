@@ -54,7 +54,7 @@ Friend Class frmDgn_FldProp
 		'目的：检查界面上的信息是否满足要求
 		'======================================================================
 
-        Dim strNewName As String = ESDm.PubFunc.ClearSpecChar(txtFldName.Text)
+        Dim strNewName As String = PubFunc.ClearSpecChar(txtFldName.Text)
         ' The cleaned name is written back because CmdOk_Click reads txtFldName.Text, not
         ' strNewName, when it renames the field.
         txtFldName.Text = strNewName
@@ -95,7 +95,7 @@ Friend Class frmDgn_FldProp
 
 		'检查别名是否有重复
         ErrMsg = ""
-        txtAlias.Text = ESDm.PubFunc.ClearSpecChar(txtAlias.Text)
+        txtAlias.Text = PubFunc.ClearSpecChar(txtAlias.Text)
         If txtAlias.Text <> "" Then
             If m_oRf.Alias <> txtAlias.Text Then
                 If Not Valid_ObjName(txtAlias.Text, ErrMsg) Then
@@ -218,7 +218,7 @@ Friend Class frmDgn_FldProp
             If sOldTypeName <> txtFldName.Text Then
                 ' The rename entry is appended to sLogMsg before Name is overwritten, while the
                 ' old name is still known.
-                ESDm.PubFunc.AppItemToList(m_oRt.Name + "26690" + sOldTypeName + "26696" + txtFldName.Text, sLogMsg, "26702", False)
+                PubFunc.AppItemToList(m_oRt.Name + "26690" + sOldTypeName + "26696" + txtFldName.Text, sLogMsg, "26702", False)
                 .Name = txtFldName.Text
 
                 ' Linked-server tables keep their own RealName. Only local tables have RealName
@@ -258,7 +258,7 @@ Friend Class frmDgn_FldProp
 
             ' The alias is cleaned again here. The textbox was already cleaned in Valid, so the
             ' stored value matches what was validated.
-            .Alias = ESDm.PubFunc.ClearSpecChar(txtAlias.Text)
+            .Alias = PubFunc.ClearSpecChar(txtAlias.Text)
             .Prompt = txtPrompt.Text
 
 

@@ -3,7 +3,7 @@ Option Compare Text
 Imports ESCore
 
 Friend Class frmDgn_PrintExp
-    Inherits BaseDialogForm
+    Inherits BaseSelFld.BaseDialogForm
 
     ''' <summary>
     ''' Slot indexes into the arrays shared by m_hMap and m_hMapRev.

@@ -81,8 +81,8 @@ Partial Friend Class frmDgn_PrintProp
         For i = 0 To arrRt.Count - 1
             For j = 0 To arrRt(i).Fields.Count - 1
                 If arrRt(i).Fields(j).OverPrint Then
-                    ESDm.PubFunc.AppItemToList(arrRt(i).Fields(j).FullName, sFldNames, g_Delimiter_ValueSeparator, False)
-                    ESDm.PubFunc.AppItemToList(CStr(arrRt(i).Fields(j).Id), sFldIds, g_Delimiter_IdSeparator, False)
+                    PubFunc.AppItemToList(arrRt(i).Fields(j).FullName, sFldNames, g_Delimiter_ValueSeparator, False)
+                    PubFunc.AppItemToList(CStr(arrRt(i).Fields(j).Id), sFldIds, g_Delimiter_IdSeparator, False)
                 End If
             Next j
         Next i
@@ -105,8 +105,8 @@ Partial Friend Class frmDgn_PrintProp
         For iTable = 0 To arrRt.Count - 1
             For iField = 0 To arrRt(iTable).Fields.Count - 1
                 If arrRt(iTable).Fields(iField).NoPrint Then
-                    ESDm.PubFunc.AppItemToList(arrRt(iTable).Fields(iField).FullName, sFldNames, g_Delimiter_ValueSeparator, False)
-                    ESDm.PubFunc.AppItemToList(CStr(arrRt(iTable).Fields(iField).Id), sFldIds, g_Delimiter_IdSeparator, False)
+                    PubFunc.AppItemToList(arrRt(iTable).Fields(iField).FullName, sFldNames, g_Delimiter_ValueSeparator, False)
+                    PubFunc.AppItemToList(CStr(arrRt(iTable).Fields(iField).Id), sFldIds, g_Delimiter_IdSeparator, False)
                 End If
             Next iField
         Next iTable

@@ -180,7 +180,7 @@ Friend Class frmDgn_RuleCase
         '设置规则
         With Me.m_oRule
             .RuleId = Me.m_sRuleId
-            .RuleName = ESDm.PubFunc.ClearSpecChar(Me.txtRuleName.Text) '注，如果包含非法字符，则在真正保存规则时会报错
+            .RuleName = PubFunc.ClearSpecChar(Me.txtRuleName.Text) '注，如果包含非法字符，则在真正保存规则时会报错
             .WftIds = sTIds
             .WftNames = sNames
             .UseIsNull = Me.chkUseIsNull.Checked

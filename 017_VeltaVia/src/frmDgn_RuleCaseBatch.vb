@@ -23,16 +23,16 @@ Public Class frmDgn_RuleCaseBatch
         Me.TabPage2.Parent = Nothing
         Me.TabPage3.Parent = Nothing
 
-        If m_iRuleType = Enum_RuleType.eRuleDelCase Then
+        If m_iRuleType = Enum_RuleType.T_RULE_DELCASE Then
             Me.Text = ResourceControl.LoadResString("1000462", "")
             Me.chkDistinctFromSelf.Visible = False
-        ElseIf m_iRuleType = Enum_RuleType.eRuleNewCase Then
+        ElseIf m_iRuleType = Enum_RuleType.T_RULE_NEWCASE Then
             Me.Text = ResourceControl.LoadResString("1000463", "")
             Me.chkDistinctFromSelf.Visible = True
             Me.chkDistinctFromSelf.Checked = True
         End If
         ' _optOp_2 is offered only for delete rules.
-        Me._optOp_2.Visible = (m_iRuleType = Enum_RuleType.eRuleDelCase)
+        Me._optOp_2.Visible = (m_iRuleType = Enum_RuleType.T_RULE_DELCASE)
 
         ' With workflow, _optOp_0 is hidden, so a checked _optOp_0 is carried over to _optOp_1
         ' instead of being lost.
@@ -93,17 +93,17 @@ Public Class frmDgn_RuleCaseBatch
     Private Sub SetRuleOp(ByRef rule As cRuleBase)
         Dim strValue As String = ""
         If _optOp_0.Checked Then
-            ESDm.PubFunc.AppItemToList(0, strValue, ",", 0)
+            PubFunc.AppItemToList(0, strValue, ",", 0)
         End If
         If _optOp_1.Checked Then
-            ESDm.PubFunc.AppItemToList(1, strValue, ",", 0)
+            PubFunc.AppItemToList(1, strValue, ",", 0)
         End If
         If _optOp_3.Checked Then
-            ESDm.PubFunc.AppItemToList(4, strValue, ",", 0)
+            PubFunc.AppItemToList(4, strValue, ",", 0)
         End If
 
         If _optOp_2.Checked Then
-            ESDm.PubFunc.AppItemToList(2, strValue, ",", 0)
+            PubFunc.AppItemToList(2, strValue, ",", 0)
         End If
 
         rule.Op = strValue
@@ -123,13 +123,13 @@ Public Class frmDgn_RuleCaseBatch
             ' The ids are comma-separated. An empty string still yields one empty id.
             aryIds = m_sRuleIds.Split(","c)
             For ruleId = 0 To aryIds.Length - 1
-                If m_iRuleType = Enum_RuleType.eRuleNewCase Then
+                If m_iRuleType = Enum_RuleType.T_RULE_NEWCASE Then
                     ' A new repository is connected for each rule. The same one is later used to
                     ' save that rule.
                     baseRepo = New cRuleNewCaseRepo
                     baseRepo.Connect(gModule.g_newConnState, "", "")
                     ruleBase = CType(baseRepo, cRuleNewCaseRepo).GetOne(aryIds(ruleId), False)
-                ElseIf m_iRuleType = Enum_RuleType.eRuleDelCase Then
+                ElseIf m_iRuleType = Enum_RuleType.T_RULE_DELCASE Then
                     baseRepo = New cRuleDelCaseRepo
                     baseRepo.Connect(gModule.g_newConnState, "", "")
                     ruleBase = CType(baseRepo, cRuleDelCaseRepo).GetOne(aryIds(ruleId))
@@ -150,9 +150,9 @@ Public Class frmDgn_RuleCaseBatch
                         Exit Sub
                     End If
                     '运行描述
-                    If m_iRuleType = Enum_RuleType.eRuleNewCase Then
+                    If m_iRuleType = Enum_RuleType.T_RULE_NEWCASE Then
                         CType(ruleBase, cRuleNewCase).MakeDesc()
-                    ElseIf m_iRuleType = Enum_RuleType.eRuleDelCase Then
+                    ElseIf m_iRuleType = Enum_RuleType.T_RULE_DELCASE Then
                         CType(ruleBase, cRuleDelCase).MakeDesc()
                     End If
                     ' AppHide and AppMenu are kept only when _optOp_3 is part of Op; otherwise
@@ -191,15 +191,15 @@ Public Class frmDgn_RuleCaseBatch
 
                 If Me.chkAdvanced.Checked Then
                     ruleBase.UseIsNull = Me.chkUseIsNull.Checked
-                    If m_iRuleType = Enum_RuleType.eRuleNewCase Then
+                    If m_iRuleType = Enum_RuleType.T_RULE_NEWCASE Then
                         ' DistinctFromSelf exists only on new-case rules.
                         CType(ruleBase, cRuleNewCase).DistinctFromSelf = Me.chkDistinctFromSelf.Checked
                     End If
                 End If
 
-                If m_iRuleType = Enum_RuleType.eRuleNewCase Then
+                If m_iRuleType = Enum_RuleType.T_RULE_NEWCASE Then
                     CType(baseRepo, cRuleNewCaseRepo).Update(ruleBase, Nothing, "", "")
-                ElseIf m_iRuleType = Enum_RuleType.eRuleDelCase Then
+                ElseIf m_iRuleType = Enum_RuleType.T_RULE_DELCASE Then
                     CType(baseRepo, cRuleDelCaseRepo).Update(ruleBase, Nothing, "", "")
                 End If
                 If baseRepo.ErrNumber Then

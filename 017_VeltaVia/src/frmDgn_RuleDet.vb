@@ -83,24 +83,24 @@ Public Class frmDgn_RuleDet
         Dim slstOp As String = ""
 
         If _optOp_0.Checked Then
-            ESDm.PubFunc.AppItemToList(CStr(0), slstOp)
+            PubFunc.AppItemToList(CStr(0), slstOp)
         End If
         If _optOp_1.Checked Then
-            ESDm.PubFunc.AppItemToList(CStr(1), slstOp)
+            PubFunc.AppItemToList(CStr(1), slstOp)
         End If
 
         If _optOp_3.Checked Then
-            ESDm.PubFunc.AppItemToList(CStr(4), slstOp)
+            PubFunc.AppItemToList(CStr(4), slstOp)
         End If
 
         If _optOp_4.Checked Then
-            ESDm.PubFunc.AppItemToList(CStr(5), slstOp)
+            PubFunc.AppItemToList(CStr(5), slstOp)
         End If
 
         If _optOp_2.Checked Then
-            ESDm.PubFunc.AppItemToList(CStr(2), slstOp)
+            PubFunc.AppItemToList(CStr(2), slstOp)
             If chkOpUpd.CheckState = System.Windows.Forms.CheckState.Checked Then
-                ESDm.PubFunc.AppItemToList(CStr(3), slstOp)
+                PubFunc.AppItemToList(CStr(3), slstOp)
             End If
 
         End If
@@ -117,7 +117,7 @@ Public Class frmDgn_RuleDet
 
         s = Replace(ResourceControl.LoadResString(MSG_RULE_SETMAN_CANTSAY, MSG_UNFORGETABLECHARS), 1, "")
 
-        Dim sDesc As String = Replace(ESDm.PubFunc.ClearSpecChar(m_oRule.RuleDesc), vbCrLf, "")
+        Dim sDesc As String = Replace(PubFunc.ClearSpecChar(m_oRule.RuleDesc), vbCrLf, "")
 
         '修改尾部不能有此字符的判断，改为包含此字符就提示
         If (InStr(sDesc, s, CompareMethod.Text) <> 0) Then
@@ -176,7 +176,7 @@ Public Class frmDgn_RuleDet
         With m_oRule
             ' Restore the id here, because a rejected Save As leaves m_oRule.RuleId empty.
             .RuleId = m_sRuleId
-            .RuleName = ESDm.PubFunc.ClearSpecChar(txtRuleName.Text)
+            .RuleName = PubFunc.ClearSpecChar(txtRuleName.Text)
             .WftIds = wfts
             .WftNames = wfNames
             .UseIsNull = (chkUseIsNull.CheckState = System.Windows.Forms.CheckState.Checked)
@@ -694,7 +694,7 @@ ErrHandler:
                 ' filter condition. This is skipped when there was no earlier list.
                 If sOldDts <> "" And sOldDts <> m_sDTs Then
                     '查找不相关的表
-                    sChangeDt = ESDm.PubFunc.SetMinus(sOldDts, m_sDTs)
+                    sChangeDt = PubFunc.SetMinus(sOldDts, m_sDTs)
                     If sChangeDt <> "" Then
                         '修改过滤条件
                         ex.Conn(g_newConnState)

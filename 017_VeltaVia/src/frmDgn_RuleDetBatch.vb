@@ -240,14 +240,14 @@ Public Class frmDgn_RuleDetBatch
         ' Items are appended in this fixed order whatever the click order. For example, checking
         ' _optOp_1, _optOp_2 and chkOpUpd gives Ask, Link, Upd. Upd is only added together with
         ' Link.
-        If _optOp_0.Checked Then ESDm.PubFunc.AppItemToList(EnumExeRuleOp.None, sOp, ",", False)
-        If _optOp_1.Checked Then ESDm.PubFunc.AppItemToList(EnumExeRuleOp.Ask, sOp, ",", False)
-        If _optOp_3.Checked Then ESDm.PubFunc.AppItemToList(EnumExeRuleOp.Pop, sOp, ",", False)
-        If _optOp_4.Checked Then ESDm.PubFunc.AppItemToList(EnumExeRuleOp.UpdWfTaskHis, sOp, ",", False)
+        If _optOp_0.Checked Then PubFunc.AppItemToList(EnumExeRuleOp.None, sOp, ",", False)
+        If _optOp_1.Checked Then PubFunc.AppItemToList(EnumExeRuleOp.Ask, sOp, ",", False)
+        If _optOp_3.Checked Then PubFunc.AppItemToList(EnumExeRuleOp.Pop, sOp, ",", False)
+        If _optOp_4.Checked Then PubFunc.AppItemToList(EnumExeRuleOp.UpdWfTaskHis, sOp, ",", False)
         If _optOp_2.Checked Then
-            ESDm.PubFunc.AppItemToList(EnumExeRuleOp.Link, sOp, ",", False)
+            PubFunc.AppItemToList(EnumExeRuleOp.Link, sOp, ",", False)
             If Me.chkOpUpd.CheckState = CheckState.Checked Then
-                ESDm.PubFunc.AppItemToList(EnumExeRuleOp.Upd, sOp, ",", False)
+                PubFunc.AppItemToList(EnumExeRuleOp.Upd, sOp, ",", False)
             End If
         End If
         rule.Op = sOp

@@ -60,9 +60,9 @@ Friend Class frmDgn_RuleInsSysDT
     ''' </summary>
     Private Sub SetRuleOp()
         Dim sOpCode As String = ""
-        If _optOp_0.Checked Then ESDm.PubFunc.AppItemToList(0, sOpCode, "0", False)
-        If _optOp_1.Checked Then ESDm.PubFunc.AppItemToList(1, sOpCode, "1", False)
-        If _optOp_2.Checked Then ESDm.PubFunc.AppItemToList(4, sOpCode, "4", False)
+        If _optOp_0.Checked Then PubFunc.AppItemToList(0, sOpCode, "0", False)
+        If _optOp_1.Checked Then PubFunc.AppItemToList(1, sOpCode, "1", False)
+        If _optOp_2.Checked Then PubFunc.AppItemToList(4, sOpCode, "4", False)
         m_oRule.Op = sOpCode
     End Sub
     Private Sub cmdOk_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOk.Click
@@ -107,7 +107,7 @@ Friend Class frmDgn_RuleInsSysDT
         End If
         With m_oRule
             .RuleId = m_sRuleId
-            .RuleName = ESDm.PubFunc.ClearSpecChar(Me.txtRuleName.Text)
+            .RuleName = PubFunc.ClearSpecChar(Me.txtRuleName.Text)
 
             .WftIds = sWftIds
             .WftNames = sWftNames
@@ -322,7 +322,7 @@ EventErr:
             ' sOld now holds the new table list. sDiff is old minus new, meaning the tables that
             ' were dropped. An empty old list skips the clean-up.
             If sOld <> "" And sOld <> m_oRule.Dts Then
-                sDiff = ESDm.PubFunc.SetMinus(m_oRule.Dts, sOld, ",")
+                sDiff = PubFunc.SetMinus(m_oRule.Dts, sOld, ",")
                 If sDiff <> "" Then
                     If m_oRule.FilterCond <> "" Then
                         With oExpW

@@ -122,7 +122,7 @@ Partial Friend Class frmDgn_RuleNewWord
 
         With m_oRuleNewWord
             .RuleId = m_sRuleId
-            .RuleName = ESDm.PubFunc.ClearSpecChar(Me.txtRuleName.Text)
+            .RuleName = PubFunc.ClearSpecChar(Me.txtRuleName.Text)
             .WftIds = strTids
             .WftNames = strTnames
 

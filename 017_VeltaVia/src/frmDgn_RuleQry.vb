@@ -7,7 +7,7 @@ Imports VB = Microsoft.VisualBasic
 Imports CLDBCommon
 Imports ChTW.My.Resources
 Partial Friend Class frmDgn_RuleQry
-    Inherits BaseDialogForm
+    Inherits ESCore.BaseDialogForm
     Private m_sRuleId As String ''规则ID，
     Private m_sRtId As String ''表分组ID
     Private m_bHasWF As Boolean ''是否有工作流
@@ -44,7 +44,7 @@ Partial Friend Class frmDgn_RuleQry
                                 Optional ByVal isCax As Boolean = False,
                                 Optional ByRef isSaveAs As Boolean = False,
                                 Optional ByRef rule As cRuleBase = Nothing,
-                                Optional ByVal objType As CESEnum_objType = CESEnum_objType.objRt,
+                                Optional ByVal objType As CESEnum_objType = CESEnum_objType.EES_DataTable,
                                 Optional ByVal wordParams As String = "") As DialogResult
         m_bIsCax = isCax
         m_bHasWF = hasWF
@@ -146,7 +146,7 @@ Partial Friend Class frmDgn_RuleQry
         With m_oRule
             .RuleId = m_sRuleId
             ' The stored name can differ from the typed text once special characters are cleared.
-            .RuleName = ESDm.PubFunc.ClearSpecChar(txtRuleName.Text)
+            .RuleName = PubFunc.ClearSpecChar(txtRuleName.Text)
 
             .Op = sOps
             .IsDistinct = chkDistinct.Checked

@@ -50,21 +50,21 @@ Friend Class frmDgn_RuleUpd
 		Dim sOp As String
 
 		If Me._optOp_1.Checked Then
-			ESDm.PubFunc.AppItemToList(1, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_5), False)
+			PubFunc.AppItemToList(1, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_5), False)
 		End If
 
 		If Me._optOp_2.Checked Then
-			ESDm.PubFunc.AppItemToList(2, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_6), False)
+			PubFunc.AppItemToList(2, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_6), False)
 
 			'对于“更新/新建”操作，还可加上“新建”内容
 			If Me.chkOpUpd.CheckState = CheckState.Checked Then
-				ESDm.PubFunc.AppItemToList(3, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_7), False)
+				PubFunc.AppItemToList(3, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_7), False)
 			End If
 
 		End If
 
 		If Me._optOp_3.Checked Then
-			ESDm.PubFunc.AppItemToList(4, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_8), False)
+			PubFunc.AppItemToList(4, sOp, ResourceControl.LoadResString(gnLangOfOptOp, ResLangId.LI_UPD_OPS_8), False)
 		End If
 		m_oRule.Op = sOp
 
@@ -121,7 +121,7 @@ Friend Class frmDgn_RuleUpd
 
 		With m_oRule
             .RuleId = m_sRuleId
-			.RuleName = ESDm.PubFunc.ClearSpecChar(txtRuleName.Text)
+			.RuleName = PubFunc.ClearSpecChar(txtRuleName.Text)
 			.WftIds = sTids
 			.WftNames = sTNames
             .UseIsNull = (Me.chkUseIsNull.CheckState = CheckState.Checked)
@@ -396,7 +396,7 @@ ErrHand:
                 ' The filter is rewritten only when the table list changed and a filter exists.
                 ' removeDt edits sSQLWhere, which is then stored back as the filter.
                 If sDTsOld <> "" And sDTsOld <> m_sDTs Then
-                    sM = ESDm.PubFunc.SetMinus(sDTsOld, m_sDTs, "")
+                    sM = PubFunc.SetMinus(sDTsOld, m_sDTs, "")
                     If sM <> "" Then
                         If Not m_oRule.FilterCond = "" Then
                             sSQLWhere = m_oRule.FilterCond

@@ -115,4 +115,5 @@ Partial Friend Class frmDgn_Table_1
     Private m_arrStds As New System.Collections.ArrayList
     Private m_iOldFldsCount As Integer = 0
     Private m_sSimpleNaming As String
+    Private Const cstBtnColor As Integer = 16776960
 End Class

@@ -186,7 +186,7 @@ Partial Friend Class frmDgn_Tables
         If xml = "" Then
             Return ""
         End If
-        Dim fontClass As CESEnum_FontClass
+        Dim fontClass As modFldFormat.CESEnum_FontClass
 
         Dim strOut As String = ""
         Dim oDOM As System.Xml.XmlDocument

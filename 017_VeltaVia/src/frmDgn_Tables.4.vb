@@ -297,7 +297,7 @@ ErrorHandler:
 
     Private Sub SetFldDataFormat()
         Dim [oF] As ESRtField
-        Dim clsT As CESEnum_FontClass
+        Dim clsT As modFldFormat.CESEnum_FontClass
         Dim sKey As String
 
         sKey = grdFld.Text((grdFld.CurrentRowIndex), 19)
@@ -321,7 +321,7 @@ ErrorHandler:
 
     End Sub
 
-    Private Function SetDataFormat(ByRef rf As ESRtField, ByRef classType As CESEnum_FontClass) As Boolean
+    Private Function SetDataFormat(ByRef rf As ESRtField, ByRef classType As modFldFormat.CESEnum_FontClass) As Boolean
         Dim frmN As frmDgn_FldDataFormat
         frmN = New frmDgn_FldDataFormat
 

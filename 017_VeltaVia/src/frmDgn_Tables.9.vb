@@ -337,7 +337,7 @@ Partial Friend Class frmDgn_Tables
                 tableId = oTab.Id
 
                 If DeleteTable(oTab.Name) Then
-                    Call ESDm.PubFunc.AppItemToList(tableId, m_sDeleteTabIds, , False)
+                    Call PubFunc.AppItemToList(tableId, m_sDeleteTabIds, , False)
                 End If
             End If
 

@@ -120,7 +120,7 @@ Friend Class frmDgn_TmpExport
             ' least as many comma-separated items as tmpstr holds colon-separated ids. A shorter
             ' list throws an index error in the second loop.
             If InStr(1, "," & rtIds & ",", "," & tmps(i) & ",") <= 0 Then
-                ESDm.PubFunc.AppItemToList(tmps(i), rtIds, ",", False)
+                PubFunc.AppItemToList(tmps(i), rtIds, ",", False)
                 dependOn(i) = 0
             Else
                 dependOn(i) = 1
@@ -175,7 +175,7 @@ Friend Class frmDgn_TmpExport
             ' Compare Text, this InStr ignores case.
             If InStr(1, "," & rtIds & ",", "," & tmps(i) & ",") <= 0 Then
 
-                ESDm.PubFunc.AppItemToList(tmps(i), rtIds, ",", False)
+                PubFunc.AppItemToList(tmps(i), rtIds, ",", False)
                 dependOn(i) = 0
             Else
                 dependOn(i) = 1
@@ -443,7 +443,7 @@ ErrorHandler:
 
 					names = ""
                     For i = 0 To users.Count - 1
-						ESDm.PubFunc.AppItemToList(users(i).Name, names, ",", False)
+						PubFunc.AppItemToList(users(i).Name, names, ",", False)
                     Next i
 
                     rec.SetAttribute("actorNames", names)
@@ -877,7 +877,7 @@ ErrorHandler:
                 If oFld.StdType = CESEnum_StdType.AutoId Then
                     ' This collects the StdId of every AutoId field across all tables into one
                     ' comma list, which is exported as a single "AutoId" sheet.
-                    ESDm.PubFunc.AppItemToList(oFld.StdId, strids, ",", False)
+                    PubFunc.AppItemToList(oFld.StdId, strids, ",", False)
                 End If
             Next
         Next

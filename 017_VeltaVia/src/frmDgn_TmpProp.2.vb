@@ -156,8 +156,8 @@ Partial Public Class frmDgn_TmpProp
 
         ' Special characters are stripped before the empty and length checks, so those checks
         ' apply to the value that will be stored.
-        txtNum.Text = ESDm.PubFunc.ClearSpecChar(txtNum.Text)
-        txtName.Text = ESDm.PubFunc.ClearSpecChar(txtName.Text)
+        txtNum.Text = PubFunc.ClearSpecChar(txtNum.Text)
+        txtName.Text = PubFunc.ClearSpecChar(txtName.Text)
         If txtNum.Text = "" Or txtName.Text = "" Then
             ErrorControl.EchoMsg(ResourceControl.LoadResString(52900), True)
             TabControl.SelectedTab = TabControl.TabPages(0)

@@ -474,10 +474,10 @@ Partial Public Class frmDgn_TmpProp
                         If Not bUsed Then
                             ' The source is dropped only when the expression does not use it and
                             ' no join node refers to it.
-                            ESDm.PubFunc.RemoveItemFromList(dtsArr(i), dts, ",")
+                            PubFunc.RemoveItemFromList(dtsArr(i), dts, ",")
                         End If
                     Else
-                        ESDm.PubFunc.RemoveItemFromList(dtsArr(i), dts, ",")
+                        PubFunc.RemoveItemFromList(dtsArr(i), dts, ",")
                     End If
                 End If
             Next

@@ -639,8 +639,8 @@ ErrHandle:
             ErrorControl.EchoMsg(sJugeErrText, True)
         End If
 
-        Call oRtNode.SetAttribute("RtName", ESDm.PubFunc.ClearSpecChar(txtRepName.Text))
-        Call oRtNode.SetAttribute("RtNo", ESDm.PubFunc.ClearSpecChar(txtRepNo.Text))
+        Call oRtNode.SetAttribute("RtName", PubFunc.ClearSpecChar(txtRepName.Text))
+        Call oRtNode.SetAttribute("RtNo", PubFunc.ClearSpecChar(txtRepNo.Text))
 
         Call oRtNode.SetAttribute("ClassId", CStr(m_iClassIdSelected))
         Call oRtNode.SetAttribute("ClassNamePath", m_sClassNameSelected)
@@ -861,12 +861,12 @@ ErrHandle:
                                     iDfRow = Me.gridTab.FindRow(cstColOName, strSplitSecordArrary(0), 0)
                                     If iDfRow >= 0 Then
                                         sOName = gridTab.Text(iDfRow, cstColOName)
-                                        sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iDfRow, cstColName))
+                                        sNName = PubFunc.ClearSpecChar(gridTab.Text(iDfRow, cstColName))
                                         If sOName <> sNName Then
                                             strSplitFirstArrary(iCount) = sNName & ES_SET_SPLITER & strSplitSecordArrary(1)
                                         End If
 
-                                        Call ESDm.PubFunc.AppItemToList(strSplitFirstArrary(iCount), strDFValue, ES_ESCAPE_COMMA, False)
+                                        Call PubFunc.AppItemToList(strSplitFirstArrary(iCount), strDFValue, ES_ESCAPE_COMMA, False)
                                     End If
                                 Next
                                 nDF.SetAttribute("DFVALUE", strDFValue)
@@ -881,7 +881,7 @@ ErrHandle:
                         iRow = Me.gridTab.FindRow(cstColOName, sOName, 0)
                         If iRow >= 0 Then
                             sOName = gridTab.Text(iRow, cstColOName)
-                            sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
+                            sNName = PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
                             If sOName <> sNName Then
                                 nDT.SetAttribute("DTTable", sNName)
                             End If
@@ -903,7 +903,7 @@ ErrHandle:
                         iRow = Me.gridTab.FindRow(cstColOName, sOName, 0)
                         If iRow >= 0 Then
                             sOName = gridTab.Text(iRow, cstColOName)
-                            sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
+                            sNName = PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
                             If sOName <> sNName Then
                                 strCondName = sNName & ES_SET_SPLITER & strSplit(1)
                                 D1.SetAttribute("DDName", strCondName)
@@ -918,7 +918,7 @@ ErrHandle:
                         iRow = Me.gridTab.FindRow(cstColOName, sOName, 0)
                         If iRow >= 0 Then
                             sOName = gridTab.Text(iRow, cstColOName)
-                            sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
+                            sNName = PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
                             If sOName <> sNName Then
                                 D3.SetAttribute("DTName", sNName)
                             End If
@@ -932,7 +932,7 @@ ErrHandle:
                         iRow = Me.gridTab.FindRow(cstColOName, sOName, 0)
                         If iRow >= 0 Then
                             sOName = gridTab.Text(iRow, cstColOName)
-                            sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
+                            sNName = PubFunc.ClearSpecChar(gridTab.Text(iRow, cstColName))
                             If sOName <> sNName Then
                                 ' The old table name is replaced as a substring of ToName,
                                 ' case-insensitively, wherever it occurs.
@@ -1030,7 +1030,7 @@ ErrHandle:
 
                         iRows = Me.gridTab.FindRow(cstColOName, sElement, 0)
                         sOName = gridTab.Text(iRows, cstColOName)
-                        sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
+                        sNName = PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
                         If sOName <> sNName Then
                             oRule.SetAttribute("DestTable", sNName)
                         End If
@@ -1050,7 +1050,7 @@ ErrHandle:
                 iRows = Me.gridTab.FindRow(cstColOName, sElement, 0)
 
                 sOName = gridTab.Text(iRows, cstColOName)
-                sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
+                sNName = PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
                 If sOName <> sNName Then
                     onodethTable.SetAttribute("FieldUseName", sNName)
                 End If
@@ -1084,7 +1084,7 @@ ErrHandle:
                     iRows = Me.gridTab.FindRow(cstColOName, sElement, 0)
                     If iRows >= 0 Then
                         sOName = gridTab.Text(iRows, cstColOName)
-                        sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
+                        sNName = PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
                         If sOName <> sNName Then
                             oRule.SetAttribute("SrcTable", sNName)
                         End If
@@ -1109,10 +1109,10 @@ ErrHandle:
 
                         iRows = Me.gridTab.FindRow(cstColOName, strSplitFirstArrary(iCount), 0)
                         If iRows >= 0 Then
-                            sNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
-                            Call ESDm.PubFunc.AppItemToList(sNName, sElement, ES_SET_SPLITER, False)
+                            sNName = PubFunc.ClearSpecChar(gridTab.Text(iRows, cstColName))
+                            Call PubFunc.AppItemToList(sNName, sElement, ES_SET_SPLITER, False)
                         Else
-                            Call ESDm.PubFunc.AppItemToList(strSplitFirstArrary(iCount), sElement, ES_SET_SPLITER, False)
+                            Call PubFunc.AppItemToList(strSplitFirstArrary(iCount), sElement, ES_SET_SPLITER, False)
                         End If
 
 
@@ -1237,7 +1237,7 @@ ErrHandle:
         Dim sN_Flds As String
         For iGridIndexStart = 1 To iGridIndexEnd
             strOName = gridTab.Text((iGridIndexStart - 1), cstColOName)
-            strNName = ESDm.PubFunc.ClearSpecChar(gridTab.Text((iGridIndexStart - 1), cstColName))
+            strNName = PubFunc.ClearSpecChar(gridTab.Text((iGridIndexStart - 1), cstColName))
             bCreate = CBool(gridTab.FormattedValue((iGridIndexStart - 1), cstColCreate))
 
             aryOLDDt = m_oOldTabs.Item(strOName)
@@ -1266,7 +1266,7 @@ ErrHandle:
             ' changes letter case counts as unchanged and is left out of m_sReplaceTabs.
             If strOName <> strNName Then
                 oTabNode.SetAttribute("COPYNAME", strNName)
-                Call ESDm.PubFunc.AppItemToList(strOName & ES_ESCAPE_LINE & strNName, m_sReplaceTabs, ES_ESCAPE_SEMICOLON, False)
+                Call PubFunc.AppItemToList(strOName & ES_ESCAPE_LINE & strNName, m_sReplaceTabs, ES_ESCAPE_SEMICOLON, False)
             End If
 
             l_Dt = New ESRtTable
@@ -1322,7 +1322,7 @@ ErrHandle:
                             strDF = sAdvFlds(j)
                         End If
 
-                        ESDm.PubFunc.AppItemToList(strDF, sN_Flds, ES_SET_COMMA, False)
+                        PubFunc.AppItemToList(strDF, sN_Flds, ES_SET_COMMA, False)
                     Next j
                     oOdoAcis.AdvRead.ByFlds = sN_Flds
                 End If
@@ -1344,7 +1344,7 @@ ErrHandle:
                                 End If
                             End If
                         End If
-                        ESDm.PubFunc.AppItemToList(tmp, sN_Flds, ES_ESCAPE_COMMA, False)
+                        PubFunc.AppItemToList(tmp, sN_Flds, ES_ESCAPE_COMMA, False)
                     Next j
                     oOdoAcis.AdvUpd.FillFlds = sN_Flds
                 End If
@@ -1367,7 +1367,7 @@ ErrHandle:
                                 End If
                             End If
                         End If
-                        ESDm.PubFunc.AppItemToList(tmp, sN_Flds, ES_ESCAPE_COMMA, False)
+                        PubFunc.AppItemToList(tmp, sN_Flds, ES_ESCAPE_COMMA, False)
                     Next j
                     oOdoAcis.AdvUpd.HiddenFlds = sN_Flds
                 End If

@@ -314,7 +314,7 @@ ErrHandle:
             End If
             '检查是否有表已经被删除，删除后，其包涵的表达式是否合法
             If lOld <> "" And lOld <> Me.m_sDS Then
-                sDD = ESDm.PubFunc.SetMinus(lOld, Me.m_sDS)
+                sDD = PubFunc.SetMinus(lOld, Me.m_sDS)
                 DelDS(sDD)
             End If
             ShowView() '刷新预览

@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Friend Class frmDgn_refInfo
-	Inherits BaseDialogForm
+	Inherits ESCore3.BaseDialogForm
 
 	Dim m_sObjIds As String
 	Dim m_bTab As Boolean

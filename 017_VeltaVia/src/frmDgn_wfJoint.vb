@@ -28,21 +28,21 @@ Friend Class frmDgn_wfJoint
         Dim oJoint As CESType_wftJointCond
 
         On Error Resume Next
-        If ESDm.PubFunc.ClearSpecChar(txtTaskName.Text) = "" Then
+        If PubFunc.ClearSpecChar(txtTaskName.Text) = "" Then
             ErrorControl.EchoMsg(ResourceControl.LoadResString(100100003), True, ResourceControl.LoadResString(100934))
             txtTaskName.Focus()
             Exit Sub
         End If
         ' Both sides are wrapped in ";" so only a whole title matches. For example, "Merge" is not
         ' found in "A;Merge2". Under Option Compare Text the match ignores case.
-        If InStr(1, ";" + m_sTasksExists + ";", ";" + ESDm.PubFunc.ClearSpecChar(txtTaskName.Text) + ";") > 0 Then
+        If InStr(1, ";" + m_sTasksExists + ";", ";" + PubFunc.ClearSpecChar(txtTaskName.Text) + ";") > 0 Then
             ErrorControl.EchoMsg(ResourceControl.LoadResString(100100002), True, ResourceControl.LoadResString(100877))
             txtTaskName.Focus()
             Exit Sub
         End If
 
 		
-		m_oWfTask.TName = ESDm.PubFunc.ClearSpecChar(txtTaskName.Text)
+		m_oWfTask.TName = PubFunc.ClearSpecChar(txtTaskName.Text)
 		m_oWfTask.RtId = m_sRtId
         ' Conditions are rebuilt from the grid on every OK, so stale ones never survive.
         m_oWfTask.JointConds.Clear()

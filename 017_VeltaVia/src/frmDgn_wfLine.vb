@@ -56,7 +56,7 @@ L0:
             ' The link counts as conditional only when option 1 is chosen and the expression is
             ' not blank after ClearSpecChar. Otherwise it is saved as unconditional, while ExpDesc
             ' still keeps the text.
-            .HasExp = _optCond_1.Checked And (Trim(ESDm.PubFunc.ClearSpecChar(txtExp.Text)) <> "")
+            .HasExp = _optCond_1.Checked And (Trim(PubFunc.ClearSpecChar(txtExp.Text)) <> "")
             .JointType = CType(IIf(_optMf_1.Checked, CESEnum_wfJointType.wfMf, CESEnum_wfJointType.wfSplt), CESEnum_wfJointType)
             If .JointType = CESEnum_wfJointType.wfMf Then
                 ' An empty box gives 0. Valid has already rejected an empty count for wfMf.

@@ -5,7 +5,7 @@ Imports VB = Microsoft.VisualBasic
 Imports ESCore.StringExtension
 Imports ESCore
 Partial Friend Class frmDgn_wfTask
-	Inherits BaseDialogForm
+	Inherits ESSysFrmDgn.BaseDialogForm
 	
 	
 	''' <summary>
@@ -19,7 +19,7 @@ Partial Friend Class frmDgn_wfTask
 		Dim bHaveSel As Boolean
 		
 		'全局验证
-		If ESDm.PubFunc.ClearSpecChar(txtTaskName.Text) = "" Then
+		If PubFunc.ClearSpecChar(txtTaskName.Text) = "" Then
 			ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142494)), True, ResourceControl.LoadResString(eZ4PBJm4t(142510)))
 			SSTab1.SelectedTab = P0
 			txtTaskName.Focus()
@@ -29,7 +29,7 @@ Partial Friend Class frmDgn_wfTask
 		
 		'栏目1
 		'任务名
-		If ESDm.PubFunc.HasSpecialChar(txtTaskName.Text) Then
+		If PubFunc.HasSpecialChar(txtTaskName.Text) Then
 			ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142520), eZ4PBJm4t(142536)), True, ResourceControl.LoadResString(eZ4PBJm4t(142568)))
 			SSTab1.SelectedTab = P0
 			txtTaskName.Focus()
@@ -42,7 +42,7 @@ Partial Friend Class frmDgn_wfTask
 		' Both the existing-task list and the cleaned name are wrapped before the search, and any
 		' hit rejects the name. Under Option Compare Text, InStr ignores case here, so names
 		' differing only in case count as duplicates.
-		If InStr(1, sTiltleExists, eZ4PBJm4t(142590) + ESDm.PubFunc.ClearSpecChar(txtTaskName.Text) + eZ4PBJm4t(142596)) > 0 Then
+		If InStr(1, sTiltleExists, eZ4PBJm4t(142590) + PubFunc.ClearSpecChar(txtTaskName.Text) + eZ4PBJm4t(142596)) > 0 Then
 			ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142602)), True, ResourceControl.LoadResString(eZ4PBJm4t(142618)))
 			SSTab1.SelectedTab = P0
 			txtTaskName.Focus()
@@ -170,7 +170,7 @@ Partial Friend Class frmDgn_wfTask
 			' NONE_DEAD_LINE needs no further input.
 			Select Case dlType
 				Case CESEnum_wfdlType.DEAD_DURATION
-					If ESDm.PubFunc.ClearSpecChar(_txtDlNum_0.Text) = "" Then
+					If PubFunc.ClearSpecChar(_txtDlNum_0.Text) = "" Then
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142860)), True, ResourceControl.LoadResString(eZ4PBJm4t(142876)))
 						SSTab1.SelectedTab = P2
 						_txtDlNum_0.Focus()
@@ -179,13 +179,13 @@ Partial Friend Class frmDgn_wfTask
 					End If
 					' CInt rounds half to even after IsNumeric passes. "0.4" and "0.5" both become
 					' 0 and are rejected, while "2.5" becomes 2 and is accepted.
-					If IsNumeric(ESDm.PubFunc.ClearSpecChar(_txtDlNum_0.Text)) = False Then
+					If IsNumeric(PubFunc.ClearSpecChar(_txtDlNum_0.Text)) = False Then
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142886)), True, ResourceControl.LoadResString(eZ4PBJm4t(142900)))
 						SSTab1.SelectedTab = P2
 						_txtDlNum_0.Focus()
 						ValidInput = False
 						Exit Function
-					ElseIf CInt(ESDm.PubFunc.ClearSpecChar(_txtDlNum_0.Text)) <= 0
+					ElseIf CInt(PubFunc.ClearSpecChar(_txtDlNum_0.Text)) <= 0
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142910)), True, ResourceControl.LoadResString(eZ4PBJm4t(142926)))
 						SSTab1.SelectedTab = P2
 						_txtDlNum_0.Focus()
@@ -218,20 +218,20 @@ Partial Friend Class frmDgn_wfTask
 						Exit Function
 					End If
 				Case CESEnum_wfdlType.DEAD_EVENTS
-					If ESDm.PubFunc.ClearSpecChar(_txtDlNum_1.Text) = "" Then
+					If PubFunc.ClearSpecChar(_txtDlNum_1.Text) = "" Then
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(142988)), True, ResourceControl.LoadResString(eZ4PBJm4t(143004)))
 						SSTab1.SelectedTab = P2
 						_txtDlNum_1.Focus()
 						ValidInput = False
 						Exit Function
 					End If
-					If IsNumeric(ESDm.PubFunc.ClearSpecChar(_txtDlNum_1.Text)) = False Then
+					If IsNumeric(PubFunc.ClearSpecChar(_txtDlNum_1.Text)) = False Then
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143014)), True, ResourceControl.LoadResString(eZ4PBJm4t(143030)))
 						SSTab1.SelectedTab = P2
 						_txtDlNum_1.Focus()
 						ValidInput = False
 						Exit Function
-					ElseIf CInt(ESDm.PubFunc.ClearSpecChar(_txtDlNum_1.Text)) <= 0
+					ElseIf CInt(PubFunc.ClearSpecChar(_txtDlNum_1.Text)) <= 0
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143040)), True, ResourceControl.LoadResString(eZ4PBJm4t(143056)))
 						SSTab1.SelectedTab = P2
 						_txtDlNum_1.Focus()
@@ -271,20 +271,20 @@ Partial Friend Class frmDgn_wfTask
 			' Reminder fields are checked only when reminders are on. The second reminder is
 			' checked only when _optRemind_1 is selected.
 			If chkRemind.Checked Then
-				If ESDm.PubFunc.ClearSpecChar(_txtRemind_0.Text) = "" Then
+				If PubFunc.ClearSpecChar(_txtRemind_0.Text) = "" Then
 					ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143144)), True, ResourceControl.LoadResString(eZ4PBJm4t(143160)))
 					SSTab1.SelectedTab = P2
 					_txtRemind_0.Focus()
 					ValidInput = False
 					Exit Function
 				End If
-				If IsNumeric(ESDm.PubFunc.ClearSpecChar(_txtRemind_0.Text)) = False Then
+				If IsNumeric(PubFunc.ClearSpecChar(_txtRemind_0.Text)) = False Then
 					ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143170)), True, ResourceControl.LoadResString(eZ4PBJm4t(143186)))
 					SSTab1.SelectedTab = P2
 					_txtRemind_0.Focus()
 					ValidInput = False
 					Exit Function
-				ElseIf CInt(ESDm.PubFunc.ClearSpecChar(_txtRemind_0.Text)) <= 0
+				ElseIf CInt(PubFunc.ClearSpecChar(_txtRemind_0.Text)) <= 0
 					ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143196)), True, ResourceControl.LoadResString(eZ4PBJm4t(143212)))
 					SSTab1.SelectedTab = P2
 					_txtRemind_0.Focus()
@@ -300,20 +300,20 @@ Partial Friend Class frmDgn_wfTask
 				End If
 				
 				If _optRemind_1.Checked Then
-					If ESDm.PubFunc.ClearSpecChar(_txtRemind_1.Text) = "" Then
+					If PubFunc.ClearSpecChar(_txtRemind_1.Text) = "" Then
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143248)), True, ResourceControl.LoadResString(eZ4PBJm4t(143264)))
 						SSTab1.SelectedTab = P2
 						_txtRemind_1.Focus()
 						ValidInput = False
 						Exit Function
 					End If
-					If IsNumeric(ESDm.PubFunc.ClearSpecChar(_txtRemind_1.Text)) = False Then
+					If IsNumeric(PubFunc.ClearSpecChar(_txtRemind_1.Text)) = False Then
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143274)), True, ResourceControl.LoadResString(eZ4PBJm4t(143290)))
 						SSTab1.SelectedTab = P2
 						_txtRemind_1.Focus()
 						ValidInput = False
 						Exit Function
-					ElseIf CInt(ESDm.PubFunc.ClearSpecChar(_txtRemind_1.Text)) <= 0
+					ElseIf CInt(PubFunc.ClearSpecChar(_txtRemind_1.Text)) <= 0
 						ErrorControl.EchoMsg(ResourceControl.LoadResString(eZ4PBJm4t(143300)), True, ResourceControl.LoadResString(eZ4PBJm4t(143316)))
 						SSTab1.SelectedTab = P2
 						_txtRemind_1.Focus()

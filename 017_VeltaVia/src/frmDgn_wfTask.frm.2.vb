@@ -432,7 +432,7 @@ ErrHandler:
                     cboFlds.Visible = False
                     txtFlds.Visible = True
                     For i = 0 To UBound(ss)
-                        ESDm.PubFunc.AppItemToList(m_oWftFlds.ItemById(ss(i)).DtName & "-" & m_oWftFlds.ItemById(ss(i)).RtfName, defV, ",", False)
+                        PubFunc.AppItemToList(m_oWftFlds.ItemById(ss(i)).DtName & "-" & m_oWftFlds.ItemById(ss(i)).RtfName, defV, ",", False)
                     Next i
                     txtFlds.Text = defV
                 Else

@@ -183,7 +183,7 @@ Public Class frmDm_DependStru
 
                         ' The separator is removed before the key is listed, so "12<=34" is stored
                         ' as "1234".
-                        ESDm.PubFunc.AppItemToList(tmpS.Replace("<=", ""), m_sDependDBStr, ",", False)
+                        PubFunc.AppItemToList(tmpS.Replace("<=", ""), m_sDependDBStr, ",", False)
                         m_sYSelectS = ""
                     Else
                         m_sYSelectS = UoGraphic.CurrentS
@@ -287,7 +287,7 @@ Public Class frmDm_DependStru
                     Exit Sub
                 End If
                 ' The link is recorded for deletion before it is removed from the graph.
-                ESDm.PubFunc.AppItemToList(UoGraphic.CurrentL.Replace("<=", ""), m_sDelDependDBStr, ",", False)
+                PubFunc.AppItemToList(UoGraphic.CurrentL.Replace("<=", ""), m_sDelDependDBStr, ",", False)
                 UoGraphic.RemoveLine(UoGraphic.CurrentL)
             End If
             If UoGraphic.CurrentS <> "" Then

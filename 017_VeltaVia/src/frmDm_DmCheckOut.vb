@@ -330,7 +330,7 @@ OP:
         grpDepend.Text = ResourceControl.LoadResString(590, "将检出的文档:")
         If m_iId <> 0 Then
             m_oDmFolder = New DmFolder(g_newConnState, "")
-            If Not m_oDmFolder.GetOne(m_iId, CESENUM_DMFOLDER_FILTER.kFilterFolderId) Then
+            If Not m_oDmFolder.GetOne(m_iId, CESENUM_DMFOLDER_FILTER.enumAll) Then
                 ErrorControl.EchoError(m_oDmFolder)
                 Return
             End If
@@ -348,7 +348,7 @@ OP:
             For j As Integer = m_oDmDocs.Count - 1 To 0 Step -1
                 Dim oDoc As DmDoc = m_oDmDocs.Item(j)
                 '将已检出的文档移除，只显示未检出的文档
-                If oDoc.state <> CESEnum_DMDOC_STATE.kDmDocStateReadonly Then
+                If oDoc.state <> CESEnum_DMDOC_STATE.enumNormal Then
                     m_oDmDocs.Remove(j)
                     Continue For
                 End If
@@ -359,7 +359,7 @@ OP:
                 Me.Close()
             End If
             For Each oDoc As DmDoc In m_oDmDocs.List
-                If oDoc.state <> CESEnum_DMDOC_STATE.kDmDocStateReadonly Then
+                If oDoc.state <> CESEnum_DMDOC_STATE.enumNormal Then
                     Continue For
                 End If
                 AddDocRow(oDoc)
@@ -376,7 +376,7 @@ OP:
                     ErrorControl.EchoError(oDoc)
                     Continue For
                 End If
-                If oDoc.state <> CESEnum_DMDOC_STATE.kDmDocStateReadonly Then
+                If oDoc.state <> CESEnum_DMDOC_STATE.enumNormal Then
                     Continue For
                 End If
                 Me.m_arrDocList.Add(oDoc)
@@ -407,7 +407,7 @@ OP:
     Private Sub AddDocRow(ByRef oDoc As DmDoc)
         ' The first value ticks the row only for Normal documents. The name is cut to the part
         ' after the source folder path and its separator.
-        grdDepend.Rows.Add(oDoc.state = CESEnum_DMDOC_STATE.kDmDocStateReadonly, _
+        grdDepend.Rows.Add(oDoc.state = CESEnum_DMDOC_STATE.enumNormal, _
                            (oDoc.pathName & "\" & oDoc.docName).Substring(txtSource.Text.Length + 1), _
                            oDoc.filenameUser, _
                            DMConst.cstCaxDocType2(oDoc.caxDocType), _
@@ -416,14 +416,14 @@ OP:
                            oDoc.lastOperateTime, _
                            oDoc.docId)
         ' Checked-out documents show unticked and cannot be ticked.
-        If oDoc.state = CESEnum_DMDOC_STATE.kDmDocStateCheckedout Then
+        If oDoc.state = CESEnum_DMDOC_STATE.enumCheckOut Then
             grdDepend.Rows(grdDepend.Rows.Count - 1).ReadOnly = True
         End If
     End Sub
 
     '添加依赖文档网格的行
     Private Sub AddDependDocRow(ByRef oDoc As DmDoc)
-        grdDepend.Rows.Add(oDoc.state = CESEnum_DMDOC_STATE.kDmDocStateReadonly, _
+        grdDepend.Rows.Add(oDoc.state = CESEnum_DMDOC_STATE.enumNormal, _
                            oDoc.pathName & "\" & oDoc.docName, _
                            oDoc.filenameUser, _
                            DMConst.cstCaxDocType2(oDoc.caxDocType), _
@@ -431,7 +431,7 @@ OP:
                            GetDocState(oDoc), _
                            oDoc.lastOperateTime, _
                            oDoc.docId)
-        If oDoc.state = CESEnum_DMDOC_STATE.kDmDocStateCheckedout Then
+        If oDoc.state = CESEnum_DMDOC_STATE.enumCheckOut Then
             grdDepend.Rows(grdDepend.Rows.Count - 1).ReadOnly = True
         End If
     End Sub

@@ -68,11 +68,11 @@ Public Class frmDm_SelectDoc
             If UoData.UoData.MultiChecked Then
                 For i = 0 To UoData.UoData.dataGrid.RowCount - 1
                     If UoData.UoData.dataGrid.Checked(i) Then
-                        ESDm.PubFunc.AppItemToList(UoData.UoData.dataGrid.Text(i, UoData.GetColIndex(CESEnum_DOCCOLS_DM.DOCCOLS_DM_DocID)), Me.m_sDocIds)
+                        PubFunc.AppItemToList(UoData.UoData.dataGrid.Text(i, UoData.GetColIndex(CESEnum_DOCCOLS_DM.DOCCOLS_DM_DocID)), Me.m_sDocIds)
                     End If
                 Next i
             Else
-                ESDm.PubFunc.AppItemToList(UoData.UoData.dataGrid.Text(UoData.GetColIndex(CESEnum_DOCCOLS_DM.DOCCOLS_DM_DocID)), Me.m_sDocIds)
+                PubFunc.AppItemToList(UoData.UoData.dataGrid.Text(UoData.GetColIndex(CESEnum_DOCCOLS_DM.DOCCOLS_DM_DocID)), Me.m_sDocIds)
             End If
             ' With an empty grid or no ticked rows the dialog stays open instead of returning an
             ' empty result.

@@ -4,7 +4,7 @@ Imports ESDm
 Imports Ocx11
 
 Partial Public Class frmDm_SetCol
-    Inherits BaseDialogForm
+    Inherits ESCore.BaseDialogForm
 
     Private m_oUoDmsData As uo_DmsData
 

@@ -70,7 +70,7 @@ Public Class frmPub_ComboToGrid
                 If Grd.Checked(i) Then
                     ' Each ticked row's description is appended to the result with a comma between
                     ' entries.
-                    ESDm.PubFunc.AppItemToList(Grd.Text(i, 1), m_sReturnValue, ",", False)
+                    PubFunc.AppItemToList(Grd.Text(i, 1), m_sReturnValue, ",", False)
                 End If
             Next
         Else

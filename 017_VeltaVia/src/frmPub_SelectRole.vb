@@ -78,8 +78,8 @@ Public Class frmPub_SelectRole
 
     Private Sub AddOne()
         Try
-            ESDm.PubFunc.AppItemToList(Me.grdLeft.Text(Me.grdLeft.CurrentRow.Index, 2), Me.m_sIds)
-            ESDm.PubFunc.AppItemToList(Me.grdLeft.Text(Me.grdLeft.CurrentRow.Index, 1), Me.m_sNames)
+            PubFunc.AppItemToList(Me.grdLeft.Text(Me.grdLeft.CurrentRow.Index, 2), Me.m_sIds)
+            PubFunc.AppItemToList(Me.grdLeft.Text(Me.grdLeft.CurrentRow.Index, 1), Me.m_sNames)
             Me.TransRow(Me.grdLeft, Me.grdRight)
         Catch ex As Exception
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
@@ -92,8 +92,8 @@ Public Class frmPub_SelectRole
                 Exit Sub
             End If
             ' The texts are read before the row moves, while CurrentRowIndex still points at it.
-            ESDm.PubFunc.RemoveItemFromList(Me.grdRight.Text(Me.grdRight.CurrentRowIndex, 2), Me.m_sIds)
-            ESDm.PubFunc.RemoveItemFromList(Me.grdRight.Text(Me.grdRight.CurrentRowIndex, 1), Me.m_sNames)
+            PubFunc.RemoveItemFromList(Me.grdRight.Text(Me.grdRight.CurrentRowIndex, 2), Me.m_sIds)
+            PubFunc.RemoveItemFromList(Me.grdRight.Text(Me.grdRight.CurrentRowIndex, 1), Me.m_sNames)
             ' The row goes back to the left grid only if it fits the current tree filter.
             ' Otherwise it is just dropped, and because its id has left m_sIds, RefreshGrid shows
             ' it again under its own class.
@@ -111,8 +111,8 @@ Public Class frmPub_SelectRole
         Try
             ' The ids are collected before the move, because TransRowAll empties grdLeft.
             For i As Integer = 0 To Me.grdLeft.RowCount - 1
-                ESDm.PubFunc.AppItemToList(Me.grdLeft.Text(i, 2), Me.m_sIds)
-                ESDm.PubFunc.AppItemToList(Me.grdLeft.Text(i, 1), Me.m_sNames)
+                PubFunc.AppItemToList(Me.grdLeft.Text(i, 2), Me.m_sIds)
+                PubFunc.AppItemToList(Me.grdLeft.Text(i, 1), Me.m_sNames)
             Next
             Me.TransRowAll(Me.grdLeft, Me.grdRight)
         Catch ex As Exception
@@ -124,8 +124,8 @@ Public Class frmPub_SelectRole
         Try
             Dim b As Boolean = False
             While Me.grdRight.RowCount > 0
-                ESDm.PubFunc.RemoveItemFromList(Me.grdRight.Text(0, 2), Me.m_sIds)
-                ESDm.PubFunc.RemoveItemFromList(Me.grdRight.Text(0, 1), Me.m_sNames)
+                PubFunc.RemoveItemFromList(Me.grdRight.Text(0, 2), Me.m_sIds)
+                PubFunc.RemoveItemFromList(Me.grdRight.Text(0, 1), Me.m_sNames)
                 ' Worked out before removal, because afterwards row 0 is the next row.
                 b = (Not Me.tv.Visible OrElse Me.InList(Me.tv.CurrentNode.Name, Me.grdRight.Text(0, 3)) OrElse Me.tv.CurrentNode.Name = "")
                 Dim dr As DataGridViewRow = Nothing

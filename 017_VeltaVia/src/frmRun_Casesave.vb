@@ -82,10 +82,10 @@ Friend Class frmRun_CaseSave
 			For i = 0 To grd.RowCount - 1
 				' In grd.Text, column 2 holds the step Tid, column 3 the handler name and column 4
 				' the handler ID. InitGrd and grd_popup rely on the same layout.
-				ESDm.PubFunc.AppItemToList(grd.Text(i, 2) & "@" & grd.Text(i, 4), m_sNextWfts, ";")
+				PubFunc.AppItemToList(grd.Text(i, 2) & "@" & grd.Text(i, 4), m_sNextWfts, ";")
                 ' The format is "tid&&id||name", joined with "~~". InitGrd parses this format back
                 ' when the dialog is shown again.
-                ESDm.PubFunc.AppItemToList(grd.Text(i, 2) & "&&" & grd.Text(i, 4) & "||" & grd.Text(i, 3), m_sNextWftsUsers, "~~")
+                PubFunc.AppItemToList(grd.Text(i, 2) & "&&" & grd.Text(i, 4) & "||" & grd.Text(i, 3), m_sNextWftsUsers, "~~")
 			Next i
 		End If
 		m_iChoice = Enum_ESCBase.CESEnum_SaveChoice.eChoiceSave

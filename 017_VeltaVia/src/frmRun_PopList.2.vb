@@ -317,13 +317,13 @@ ErrHandle:
     ''' Adds the parent before the child so the child can attach to it. Nodes already present are
     ''' skipped, so a node reached both directly and as a parent is added once.
     ''' </summary>
-    Private Sub BuildTreeNode(ByRef oTreeNode As PubSelectFunc.CESType_TreeNode)
-        Dim oTmpNode As PubSelectFunc.CESType_TreeNode
+    Private Sub BuildTreeNode(ByRef oTreeNode As ESCore.PubSelectFunc.CESType_TreeNode)
+        Dim oTmpNode As ESCore.PubSelectFunc.CESType_TreeNode
         Dim bFind As Boolean
         Dim j As Integer
 
 
-        oTmpNode = New PubSelectFunc.CESType_TreeNode
+        oTmpNode = New ESCore.PubSelectFunc.CESType_TreeNode
         bFind = False
         Dim oColor As System.Drawing.Color
         If oTreeNode.Fkey = "" Then

@@ -43,7 +43,7 @@ Partial Friend Class frmRun_PopList
 			If oFld.Hidden Then
 				' Hidden column numbers are i + iOffset. List field 0 becomes column 1, or column
 				' 2 when the unnamed field is present.
-				ESDm.PubFunc.AppItemToList(CStr(i + iOffset), sHiddenCols, "", False)
+				PubFunc.AppItemToList(CStr(i + iOffset), sHiddenCols, "", False)
 			End If
 			' Fields of base type 6 or 7 are gathered here. Their columns are made editable below
 			' so the pop button editor can appear.

@@ -82,7 +82,7 @@ errHandle:
             End Select
 
 
-            Call ESDm.PubFunc.AppItemToList(sName & SSTR_MARK_INPUTSITEM & value, sInputs, SSTR_MARK_INPUTS)
+            Call PubFunc.AppItemToList(sName & SSTR_MARK_INPUTSITEM & value, sInputs, SSTR_MARK_INPUTS)
         Next i
 		
 		Me.m_sInputsVar = sInputs

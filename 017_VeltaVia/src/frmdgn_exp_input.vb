@@ -114,7 +114,7 @@ Public Class frmDgn_Exp_Input
 
         ' Reassigned from TextBox1 on every OK click, so a retry after a failed check never stacks
         ' the caption prefix.
-        m_sInputItem = ESDm.PubFunc.ClearSpecChar(TextBox1.Text)
+        m_sInputItem = PubFunc.ClearSpecChar(TextBox1.Text)
 
         ' The empty check runs on the cleaned text, so input made only of characters that call
         ' removes still fails.

@@ -1,7 +1,7 @@
 Namespace ObtaTor
     ''' <summary>
-    ''' The dialogs' texts by resource id (this library's resources through VeltaVia's ResourceControl; an id that is
-    ''' not there gives the default text).
+    ''' The dialogs' texts by resource id (VeltaVia's resources, through its ResourceControl; an id that is not there
+    ''' gives the default text).
     ''' </summary>
     Public Module Localizer
         Public Function tdy(resId As Object, Optional defaultText As String = "") As String
