@@ -126,7 +126,7 @@ namespace EsWeb.Controllers
             // The cache key joins the database and the KPI id, so an unsaved KPI with id 0 shares
             // one entry per database.
             WebCache.Set<MbKpi>("MbKpi-" + st.db + "-" + mbKpi.KPId, mbKpi);
-            return Api(mbKpi.KPId);
+            return Api(new ans<int>(mbKpi.KPId));
         }
 
         public ApiResult DelKpi()

@@ -987,7 +987,7 @@ namespace EsWeb.Models
 
             DataTable dt = Util.ToDataTable(dtRs);
             data.fmts = Util.GetStdListFmtMb(st, list);
-            data.flds = from t in l_arrHeaders select new { t.fldId, t.disName, t.baseType };
+            data.flds = from t in l_arrHeaders select new bbi<int, string, int>(t.fldId, t.disName, t.baseType);
 
             var returnKeys = (from t in list.GetStdFlds() where t.BaseType == 7 select string.IsNullOrEmpty(t.DispName) ? t.FldName : t.DispName).ToList();
 
@@ -1217,7 +1217,7 @@ namespace EsWeb.Models
 
             DataTable dt = Util.ToDataTable(dtRs);
             data.fmts = Util.GetStdListFmtMb(st, list);
-            data.flds = from t in l_arrHeaders select new { t.fldId, t.disName, t.baseType };
+            data.flds = from t in l_arrHeaders select new bbi<int, string, int>(t.fldId, t.disName, t.baseType);
 
             var returnKeys = (from t in list.GetStdFlds() where t.BaseType == 7 select string.IsNullOrEmpty(t.DispName) ? t.FldName : t.DispName).ToList();
 

@@ -27,4 +27,30 @@ namespace EsWeb.Models
             this.b = b;
         }
     }
+
+    /// <summary>Three values (a, b, c) for the client, as zs carries two.</summary>
+    public class bbi<T1, T2, T3>
+    {
+        public T1 a;
+        public T2 b;
+        public T3 c;
+
+        public bbi(T1 a, T2 b, T3 c)
+        {
+            this.a = a;
+            this.b = b;
+            this.c = c;
+        }
+    }
+
+    /// <summary>One value (a) for the client, as zs carries two.</summary>
+    public class ans<T>
+    {
+        public T a;
+
+        public ans(T a)
+        {
+            this.a = a;
+        }
+    }
 }
