@@ -113,14 +113,9 @@ public class ESDeptRepo : BOSet
     private Dictionary<int, Dictionary<string, object>> ReadAddProps(string deptIds)
     {
         Dictionary<int, Dictionary<string, object>> rows = new Dictionary<int, Dictionary<string, object>>();
-        List<string> ids = new List<string>();
-        foreach (string s in (deptIds ?? "").Split(','))
-        {
-            int id;
-            if (int.TryParse(s.Trim(), out id)) ids.Add(id.ToString());
-        }
-        if (ids.Count == 0) return rows;
-        IESRecordset rs = m_oDba.ExecQuery("select * from ES_DeptAddProp where DeptId in (" + string.Join(",", ids) + ")", new cESParams());
+        string list = ESUserRepo.IdList(deptIds ?? "");
+        if (list == "-1") return rows;
+        IESRecordset rs = m_oDba.ExecQuery("select * from ES_DeptAddProp where DeptId in (" + list + ")", new cESParams());
         for (; rs != null && !rs.eof; rs.MoveNext())
         {
             Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -469,14 +464,8 @@ public class ESDeptRepo : BOSet
     /// <summary>Writes the departments deptIds of this database over their rows in database db.</summary>
     private bool CopyDepts(string deptIds, string db)
     {
-        List<string> ids = new List<string>();
-        foreach (string s in (deptIds ?? "").Split(','))
-        {
-            int id;
-            if (int.TryParse(s.Trim(), out id)) ids.Add(id.ToString());
-        }
-        if (ids.Count == 0) return true;
-        string list = string.Join(",", ids);
+        string list = ESUserRepo.IdList(deptIds ?? "");
+        if (list == "-1") return true;
         const string cols = "DeptId, DeptNo, DeptName, FullName, DispName, Path, SuperId, IsOrg, IsOuter, OrdNum, LinkId";
         return Exec("delete from " + db + "..ES_Dept where DeptId in (" + list + ")", new cESParams())
             && Exec("insert into " + db + "..ES_Dept (" + cols + ") select " + cols + " from ES_Dept where DeptId in (" + list + ")", new cESParams());

@@ -29,8 +29,8 @@ public partial class ESUserRepo : BOSet
         return GetList("", 0, -1, deptIds, withSubDept);
     }
 
-    /// <summary>A comma list of ids as integers, so that it can stand in the SQL.</summary>
-    private static string IdList(string ids)
+    /// <summary>A comma list of ids as integers, so that it can stand in the SQL; "-1" when there is none.</summary>
+    internal static string IdList(string ids)
     {
         System.Collections.Generic.List<string> l = new System.Collections.Generic.List<string>();
         foreach (string x in ids.Split(','))
