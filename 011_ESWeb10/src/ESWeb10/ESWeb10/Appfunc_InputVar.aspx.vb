@@ -37,7 +37,7 @@ Public Class Appfunc_InputVar
     End Sub
     Public Sub bindGrid()
         Dim doc As New System.Xml.XmlDocument
-        Dim root As System.Xml.XmlElement
+        Dim root As Xml.XmlElement
         Try
             doc.LoadXml(msInputVars)
             root = doc.DocumentElement
@@ -60,12 +60,12 @@ Public Class Appfunc_InputVar
         table.Columns.Add(column)
         ' Each child element is one rule; each of its child elements becomes one grid row, one per
         ' input variable.
-        For Each child As System.Xml.XmlElement In root.ChildNodes()
+        For Each child As Xml.XmlElement In root.ChildNodes()
             Dim IDref As String
             IDref = child.GetAttribute("id")
             If Me.msSelInputs.IndexOf("," + IDref + ",") >= 0 Then
                 Dim ruleName As String = child.GetAttribute("rulename")
-                For Each aa As System.Xml.XmlElement In child.ChildNodes
+                For Each aa As Xml.XmlElement In child.ChildNodes
                     Dim row As DataRow = table.NewRow()
                     With row
                         .Item("id") = IDref

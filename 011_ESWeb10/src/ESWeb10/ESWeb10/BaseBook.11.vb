@@ -40,11 +40,11 @@ Namespace ESWeb10.ESWeb10
                 Return
             End If
 
-            Dim nodes As System.Xml.XmlNodeList
+            Dim nodes As Xml.XmlNodeList
             Dim col, col1, col2, row, row1, row2 As Integer
-            Dim fcs As System.Xml.XmlElement
-            Dim rng As System.Xml.XmlElement
-            Dim pc As System.Xml.XmlElement
+            Dim fcs As Xml.XmlElement
+            Dim rng As Xml.XmlElement
+            Dim pc As Xml.XmlElement
             Dim sheetName As String
             '获取设置按条件标识的自动变化的动态单元格
             nodes = moFcsAllRoot.SelectNodes("fcs/rng[../fc]")
@@ -109,9 +109,9 @@ Namespace ESWeb10.ESWeb10
                 Return
             End If
 
-            Dim nodes As System.Xml.XmlNodeList
+            Dim nodes As Xml.XmlNodeList
             Dim col, col1, col2, row, row1, row2 As Integer
-            Dim dvs As System.Xml.XmlElement
+            Dim dvs As Xml.XmlElement
             '获取设置按列表方式的下拉列表（不是按单元格规则设定的下拉列表）
             nodes = moDvsAllRoot.SelectNodes("dvs/rng[../dv/@t=1]")
             For Each dvs In nodes
@@ -152,8 +152,8 @@ Namespace ESWeb10.ESWeb10
             ' and lNum 3 cover rows or columns 5 to 7.
             GetNeedCalOnRng(insertFlag, iSheetNo, insertIdx, insertIdx + lNum - 1)
 
-            Dim nodes As System.Xml.XmlNodeList
-            Dim node As System.Xml.XmlElement
+            Dim nodes As Xml.XmlNodeList
+            Dim node As Xml.XmlElement
             Dim regex As String
             Dim r1, c1, r2, c2 As Long
 
@@ -194,10 +194,10 @@ Namespace ESWeb10.ESWeb10
             End If
         End Sub
         Private Sub getFomulaCellsOnPageLoad()
-            Dim node As System.Xml.XmlElement
-            Dim nodes As System.Xml.XmlNodeList
+            Dim node As Xml.XmlElement
+            Dim nodes As Xml.XmlNodeList
             Dim row, col As Integer
-            Dim fmNode As System.Xml.XmlElement
+            Dim fmNode As Xml.XmlElement
             Dim cellId As String
             '获取需计算的公式单元格，并保存在 mhFormulaCells:key为单元格置串（"sheetIdx,row,col"),Flag=0（已计算，无须再计算)/1（未计算，需计算)
 
@@ -215,7 +215,7 @@ Namespace ESWeb10.ESWeb10
             '自定义样式中的公式
             nodes = moCsRoot.SelectNodes("cssh/c[@fs=1 and not(@inf)]")
             For Each node In nodes
-                Dim cPNode As System.Xml.XmlElement = node.ParentNode
+                Dim cPNode As Xml.XmlElement = node.ParentNode
                 Dim sheetIdx As Integer = CType(cPNode.GetAttribute("i"), Integer)
                 row = CType(node.GetAttribute("r1"), Integer)
                 col = CType(node.GetAttribute("c1"), Integer)
@@ -227,7 +227,7 @@ Namespace ESWeb10.ESWeb10
                 ' matches, the cell is not queued, but its dependents are still gathered below.
                 fmNode = moFsRoot.SelectSingleNode("fm/rcs/rc[@sh='" & sheetIdx.ToString & "' and  @r1<=" & row.ToString & " and @r2>=" & row.ToString & " and @c1<=" & col.ToString & " and @c2>=" & col.ToString & "]")
                 If Not fmNode Is Nothing Then
-                    mhFormulaCells.Add(cellId, ESCalculator.getFormulaDeep(row, col, CType(fmNode, System.Xml.XmlElement)))
+                    mhFormulaCells.Add(cellId, ESCalculator.getFormulaDeep(row, col, CType(fmNode, Xml.XmlElement)))
                 End If
 
                 If bNeedGetAll Then
@@ -244,7 +244,7 @@ Namespace ESWeb10.ESWeb10
 
                 nodes = moCsRoot.SelectNodes("cssh/c[./val[@v!='' and @v!='0']]")
                 For Each node In nodes
-                    Dim cPNode As System.Xml.XmlElement = node.ParentNode
+                    Dim cPNode As Xml.XmlElement = node.ParentNode
                     Dim sheetIdx As Integer = CType(cPNode.GetAttribute("i"), Integer)
                     row = CType(node.GetAttribute("r1"), Integer)
                     col = CType(node.GetAttribute("c1"), Integer)
@@ -260,7 +260,7 @@ Namespace ESWeb10.ESWeb10
                 Next
             End If
         End Sub
-        Public Sub GetNeedCalOnRCNode(ByVal oRcNode As System.Xml.XmlElement, Optional ByVal onlyCalBlank As Boolean = True)
+        Public Sub GetNeedCalOnRCNode(ByVal oRcNode As Xml.XmlElement, Optional ByVal onlyCalBlank As Boolean = True)
             Dim vLines, vLine As ArrayList
             Dim sheetNo, col1, col2, row, row1, row2 As Integer
             Dim coors As String
@@ -317,8 +317,8 @@ Namespace ESWeb10.ESWeb10
             Next
         End Sub
         Private Sub GetNeedCalOnRng(ByVal flag As String, ByVal iSheetNo As Integer, ByVal rng1 As Integer, ByVal rng2 As Integer)
-            Dim nodes As System.Xml.XmlNodeList
-            Dim node As System.Xml.XmlElement
+            Dim nodes As Xml.XmlNodeList
+            Dim node As Xml.XmlElement
             Dim col1, col2, row1, row2, row, col As Integer
             Dim strId As String
 
@@ -355,7 +355,7 @@ Namespace ESWeb10.ESWeb10
                         End If
                         ' Dictionary.Add throws on a duplicate key, which is why every Add in this
                         ' file is preceded by ContainsKey.
-                        mhFormulaCells.Add(strId, ESCalculator.getFormulaDeep(row, col, CType(node, System.Xml.XmlElement)))
+                        mhFormulaCells.Add(strId, ESCalculator.getFormulaDeep(row, col, CType(node, Xml.XmlElement)))
                         moCalculator.getNeedCalCellsByParam(iSheetNo, row, col, mhFormulaCells)
 
                     Next

@@ -17,7 +17,7 @@ Partial Public Class ESFormat
     ''' <summary>
     ''' 构造式，缓存所有样式的格式串
     ''' </summary>
-    Public Sub New(ByVal stsRoot As System.Xml.XmlElement)
+    Public Sub New(ByVal stsRoot As Xml.XmlElement)
         m_hFormat.Clear()
         If stsRoot Is Nothing = False Then
             Dim i As Integer

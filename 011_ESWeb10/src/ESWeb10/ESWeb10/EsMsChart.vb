@@ -9,7 +9,7 @@ Namespace ESWeb10.ESWeb10
 ''' </summary>
 Public Class EsMsChart
     Shared m_oEsFormat As esFormat
-    Shared m_oTpRoot As System.Xml.XmlElement
+    Shared m_oTpRoot As Xml.XmlElement
 
     ''' <summary>
     ''' Cleared at the start of every ExportChartImages call. It holds the text of the last failure.
@@ -25,7 +25,7 @@ Public Class EsMsChart
     ''' False at the first exception and skips the remaining charts; files already written stay on
     ''' disk. Every child of ChartsNode must be an element.
     ''' </summary>
-    Public Shared Function ExportChartImages(ByVal ChartsNode As System.Xml.XmlElement, ByVal arrTotal As ArrayList, ByVal esFormat As ESFormat, ByVal tpRoot As System.Xml.XmlElement) As Boolean
+    Public Shared Function ExportChartImages(ByVal ChartsNode As Xml.XmlElement, ByVal arrTotal As ArrayList, ByVal esFormat As ESFormat, ByVal tpRoot As Xml.XmlElement) As Boolean
         ' The format object and template root are shared across calls. Passing Nothing keeps the
         ' ones from an earlier call.
         If esFormat IsNot Nothing Then m_oEsFormat = esFormat
@@ -34,7 +34,7 @@ Public Class EsMsChart
         If ChartsNode Is Nothing Then Return True
         If ChartsNode.ChildNodes.Count = 0 Then Return True
         Try
-            For Each oNode As System.Xml.XmlElement In ChartsNode
+            For Each oNode As Xml.XmlElement In ChartsNode
                 ExprotOneChartImage(oNode, arrTotal)
             Next
             Return True
@@ -65,8 +65,8 @@ Public Class EsMsChart
     ''' Builds one chart and saves it. Series come first because they decide the 3D settings and may
     ''' replace the chart areas; title, axes, legend and size follow.
     ''' </summary>
-    Shared Shadows Sub ExprotOneChartImage(ByVal ChartNode As System.Xml.XmlElement, ByVal mArrV As ArrayList _
-                                           , Optional ByVal esFormat As ESFormat = Nothing, Optional ByVal tpRoot As System.Xml.XmlElement = Nothing)
+    Shared Shadows Sub ExprotOneChartImage(ByVal ChartNode As Xml.XmlElement, ByVal mArrV As ArrayList _
+                                           , Optional ByVal esFormat As ESFormat = Nothing, Optional ByVal tpRoot As Xml.XmlElement = Nothing)
         If esFormat IsNot Nothing Then m_oEsFormat = esFormat
         If tpRoot IsNot Nothing Then m_oTpRoot = tpRoot
 
@@ -95,7 +95,7 @@ Public Class EsMsChart
             chartarea.BackColor = Drawing.ColorTranslator.FromHtml(IIf(String.IsNullOrEmpty(bgColorPlot), bgColor, bgColorPlot))
         End If
 
-        Dim serialNodes As System.Xml.XmlNodeList = ChartNode.SelectNodes("datasource/series")
+        Dim serialNodes As Xml.XmlNodeList = ChartNode.SelectNodes("datasource/series")
         Dim bIs3D As Boolean = False
         Dim bArea3DStyleIsClustered As Boolean = False
 
@@ -105,7 +105,7 @@ Public Class EsMsChart
         If ChartNode.HasAttribute("ChartType") Then
             iTotalCharType = ChartNode.GetAttribute("ChartType")
         Else
-            Dim oChartTypeNode As System.Xml.XmlElement = ChartNode.SelectSingleNode("chartType")
+            Dim oChartTypeNode As Xml.XmlElement = ChartNode.SelectSingleNode("chartType")
             If IsNumeric(oChartTypeNode.InnerText) Then
                 iTotalCharType = oChartTypeNode.InnerText
                 iTotalCharType = owCType2xlType(iTotalCharType)
@@ -116,7 +116,7 @@ Public Class EsMsChart
         ' The default of 1 is passed through to getValues, which only tests it against
         ' xlNotPlotted.
         Dim iDisplayBlanksAs As Excel.XlDisplayBlanksAs = GetXmlAttrInt(ChartNode, "DisplayBlanksAs", 1)
-        For Each oNodeSer As System.Xml.XmlElement In serialNodes
+        For Each oNodeSer As Xml.XmlElement In serialNodes
             ExportOneSeries(chart, oNodeSer, mArrV, idx, serialNodes.Count, iTotalCharType _
                         , iDisplayBlanksAs, bIs3D, bArea3DStyleIsClustered)
             idx += 1
@@ -144,10 +144,10 @@ Public Class EsMsChart
         chart.SaveImage(ChartNode.GetAttribute("fileName"), System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
     End Sub
     Private Shared Sub ExportOneSeries(ByVal chartCtl As Web.UI.DataVisualization.Charting.Chart _
-            , ByVal seriesNode As System.Xml.XmlElement, ByVal mArrV As ArrayList, ByVal idx As Integer, ByVal seriesCount As Integer _
+            , ByVal seriesNode As Xml.XmlElement, ByVal mArrV As ArrayList, ByVal idx As Integer, ByVal seriesCount As Integer _
             , ByVal totalChartType As Integer, ByVal displayBlanksAs As Excel.XlDisplayBlanksAs _
             , ByRef is3D As Boolean, ByRef Area3DStyleIsClustered As Boolean)
-        Dim oNodeCaption As System.Xml.XmlElement = seriesNode.SelectSingleNode("caption")
+        Dim oNodeCaption As Xml.XmlElement = seriesNode.SelectSingleNode("caption")
 
         Dim serial As Web.UI.DataVisualization.Charting.Series
         Dim sTitle As String = ""
@@ -203,7 +203,7 @@ Public Class EsMsChart
             If serial.ChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Doughnut Then
                 ' The group is looked up under the chart element, the series' grandparent. Its
                 ' DoughnutHoleSize shrinks the total ring span.
-                Dim chartGroupsRootNode As System.Xml.XmlElement = seriesNode.ParentNode.ParentNode.SelectSingleNode("ChartGroups/ChartGroup[@type=" & IIf(serial.ChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Pie, Excel.XlChartGroupsType.PieGroups, Excel.XlChartGroupsType.DoughnutGroups) & "]")
+                Dim chartGroupsRootNode As Xml.XmlElement = seriesNode.ParentNode.ParentNode.SelectSingleNode("ChartGroups/ChartGroup[@type=" & IIf(serial.ChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Pie, Excel.XlChartGroupsType.PieGroups, Excel.XlChartGroupsType.DoughnutGroups) & "]")
                 iTotalSize = 100 - GetXmlAttrInt(chartGroupsRootNode, "DoughnutHoleSize", 0)
             End If
             ' Each series gets a full-size area whose inner plot shrinks by one equal step per
@@ -227,15 +227,15 @@ Public Class EsMsChart
         ' Categories must be collected before values, because reading values can remove categories
         ' whose paired value is blank or zero.
         Dim arrCatagrory As New ArrayList
-        Dim oNodesC As System.Xml.XmlNodeList = seriesNode.SelectNodes("catagory/item")
-        For Each oNodeC As System.Xml.XmlElement In oNodesC
+        Dim oNodesC As Xml.XmlNodeList = seriesNode.SelectNodes("catagory/item")
+        For Each oNodeC As Xml.XmlElement In oNodesC
             getValues(oNodeC, mArrV, "catagory", arrCatagrory, Nothing)
         Next
         Dim arrValues As New ArrayList
         oNodesC = seriesNode.SelectNodes("values/item")
         Dim sDataLabelNumberFormat As String = ""
         Dim sDataLabelNumberFormatLocal As String = ""
-        For Each oNodeC As System.Xml.XmlElement In oNodesC
+        For Each oNodeC As Xml.XmlElement In oNodesC
             getValues(oNodeC, mArrV, "value", arrCatagrory, arrValues _
                       , displayBlanksAs, sDataLabelNumberFormat, sDataLabelNumberFormatLocal)
         Next
@@ -260,7 +260,7 @@ Public Class EsMsChart
             Next
         End If
 
-        Dim oDataLabelNode As System.Xml.XmlElement = seriesNode.SelectSingleNode("dataLabel")
+        Dim oDataLabelNode As Xml.XmlElement = seriesNode.SelectSingleNode("dataLabel")
         ' The cell number format is only kept for the label when the label says
         ' NumberFormatLinked.
         ExportDataLabel(oDataLabelNode, serial, sDataLabelNumberFormat, sDataLabelNumberFormatLocal)
@@ -290,7 +290,7 @@ Public Class EsMsChart
     ''' series index, so idx 10 wraps back to Diamond. Styles with no case, such as dash, dot,
     ''' picture or plus, and unknown values stay Diamond.
     ''' </summary>
-    Private Shared Function XlMarkerStyle2MarkerStyle(ByVal seriesNode As System.Xml.XmlElement, ByVal idx As Integer) As System.Web.UI.DataVisualization.Charting.MarkerStyle
+    Private Shared Function XlMarkerStyle2MarkerStyle(ByVal seriesNode As Xml.XmlElement, ByVal idx As Integer) As System.Web.UI.DataVisualization.Charting.MarkerStyle
         XlMarkerStyle2MarkerStyle = System.Web.UI.DataVisualization.Charting.MarkerStyle.Diamond
         Dim xlMarkerStyle As Excel.XlMarkerStyle = GetXmlAttrInt(seriesNode, "MarkerStyle", -4105)
         If xlMarkerStyle = Excel.XlMarkerStyle.xlMarkerStyleAutomatic Then
@@ -328,10 +328,10 @@ Public Class EsMsChart
             End Select
         End If
     End Function
-    Private Shared Sub ExportChartGroup(seri As Web.UI.DataVisualization.Charting.Series, ByVal chartGroupsRoot As System.Xml.XmlElement _
-                                        , seriesParentNode As System.Xml.XmlElement _
+    Private Shared Sub ExportChartGroup(seri As Web.UI.DataVisualization.Charting.Series, ByVal chartGroupsRoot As Xml.XmlElement _
+                                        , seriesParentNode As Xml.XmlElement _
                                         , ByVal idx As Integer, ByVal seriesCount As Integer)
-        Dim oChartGroupNode As System.Xml.XmlElement
+        Dim oChartGroupNode As Xml.XmlElement
 
         If IsPieOrDoughnutChart(seri.ChartType) Then
             oChartGroupNode = chartGroupsRoot.SelectSingleNode("ChartGroup[@type=" & IIf(seri.ChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Pie, Excel.XlChartGroupsType.PieGroups, Excel.XlChartGroupsType.DoughnutGroups) & "]")
@@ -374,7 +374,7 @@ Public Class EsMsChart
         End If
     End Sub
 
-    Private Shared Sub ExportDataLabel(node As System.Xml.XmlElement, seri As Web.UI.DataVisualization.Charting.Series _
+    Private Shared Sub ExportDataLabel(node As Xml.XmlElement, seri As Web.UI.DataVisualization.Charting.Series _
                                        , ByVal numberFormat As String, ByVal numberFormatLocal As String)
         ' With no label or ifHas false, pie and doughnut labels are switched off. Other types are
         ' left as they are.
@@ -437,7 +437,7 @@ Public Class EsMsChart
     ''' Position codes default to 5 and are mapped by value for each chart type. Codes with no
     ''' mapping, and chart types not listed, keep the library default.
     ''' </summary>
-    Private Shared Sub SetDataLabelPosition(dlNode As System.Xml.XmlElement, seri As Web.UI.DataVisualization.Charting.Series)
+    Private Shared Sub SetDataLabelPosition(dlNode As Xml.XmlElement, seri As Web.UI.DataVisualization.Charting.Series)
         Dim iDLLabelPosition As Integer = GetXmlAttrInt(dlNode, "Position", 5)
         Dim xlDLPosition As String = ""
         Select Case seri.ChartType
@@ -507,8 +507,8 @@ Public Class EsMsChart
     ''' A title is added only when the caption attribute is present and not empty. Without a Font
     ''' element it is bold 14 pt.
     ''' </summary>
-    Private Shared Sub ExportTitle(chartCtl As Web.UI.DataVisualization.Charting.Chart, chartNode As System.Xml.XmlElement)
-        Dim oTitleNodeOption As System.Xml.XmlElement = chartNode.SelectSingleNode("chartOption/title")
+    Private Shared Sub ExportTitle(chartCtl As Web.UI.DataVisualization.Charting.Chart, chartNode As Xml.XmlElement)
+        Dim oTitleNodeOption As Xml.XmlElement = chartNode.SelectSingleNode("chartOption/title")
         If oTitleNodeOption Is Nothing Then Return
         If Not (oTitleNodeOption.Attributes("caption") Is Nothing) Then
             If oTitleNodeOption.Attributes("caption").Value = "" Then Return
@@ -524,7 +524,7 @@ Public Class EsMsChart
     ''' Weight -4138 gives 2 px, 4 gives 3 px, and anything else gives 1 px; Weight must be numeric.
     ''' An unknown LineStyle falls back to solid, and 13 is also drawn as DashDot.
     ''' </summary>
-    Private Shared Sub ExportBorder(ByVal oBorderNode As System.Xml.XmlElement, ByRef lineStyle As Web.UI.DataVisualization.Charting.ChartDashStyle, ByRef lineWidth As Integer, ByRef lineColor As Drawing.Color)
+    Private Shared Sub ExportBorder(ByVal oBorderNode As Xml.XmlElement, ByRef lineStyle As Web.UI.DataVisualization.Charting.ChartDashStyle, ByRef lineWidth As Integer, ByRef lineColor As Drawing.Color)
         lineWidth = 1
         lineStyle = Web.UI.DataVisualization.Charting.ChartDashStyle.Solid
         lineColor = Color.Black
@@ -563,8 +563,8 @@ Public Class EsMsChart
     ''' "10.5pt" gives 10. With a Font element but no FontStyle, titles are regular, not bold.
     ''' foreColor changes only when ForeColor is given.
     ''' </summary>
-    Private Shared Function ExportFont(parentNode As System.Xml.XmlElement, ByRef foreColor As Drawing.Color, Optional ByVal isTitle As Boolean = False) As Drawing.Font
-        Dim oFontNode As System.Xml.XmlElement = parentNode.SelectSingleNode("Font")
+    Private Shared Function ExportFont(parentNode As Xml.XmlElement, ByRef foreColor As Drawing.Color, Optional ByVal isTitle As Boolean = False) As Drawing.Font
+        Dim oFontNode As Xml.XmlElement = parentNode.SelectSingleNode("Font")
         If oFontNode IsNot Nothing Then
             Dim sFontsize As String = GetXmlAttrStr(oFontNode, "FontSize", IIf(isTitle = True, "14pt", "10pt"))
             Dim fontStyle As Drawing.FontStyle = GetFontStyle(oFontNode)
@@ -586,13 +586,13 @@ Public Class EsMsChart
         End If
     End Function
 
-    Private Shared Sub ExportAxes(area As Web.UI.DataVisualization.Charting.ChartArea, chartNode As System.Xml.XmlElement)
-        Dim axisNodes As System.Xml.XmlNodeList = chartNode.SelectNodes("chartOption/axes")
+    Private Shared Sub ExportAxes(area As Web.UI.DataVisualization.Charting.ChartArea, chartNode As Xml.XmlElement)
+        Dim axisNodes As Xml.XmlNodeList = chartNode.SelectNodes("chartOption/axes")
         ' chartOption/axes is used first; axes/axis is read only when it yields nothing.
         If (axisNodes Is Nothing OrElse axisNodes.Count = 0) Then axisNodes = chartNode.SelectNodes("axes/axis")
         If axisNodes IsNot Nothing Then
             If axisNodes.Count = 0 Then Return
-            For Each oNodeAxis As System.Xml.XmlElement In axisNodes
+            For Each oNodeAxis As Xml.XmlElement In axisNodes
                 ExportAxis(oNodeAxis, area)
             Next
         End If
@@ -602,7 +602,7 @@ Public Class EsMsChart
     ''' type must be present; x and y are matched in any case. AxisGroup 2 selects the secondary
     ''' axis. z and any other value are skipped.
     ''' </summary>
-    Private Shared Sub ExportAxis(ByVal axisNode As System.Xml.XmlElement, ByVal area As Web.UI.DataVisualization.Charting.ChartArea)
+    Private Shared Sub ExportAxis(ByVal axisNode As Xml.XmlElement, ByVal area As Web.UI.DataVisualization.Charting.ChartArea)
         Dim bXAxis As Boolean = False, bYAxis As Boolean = False
         Dim aix As Web.UI.DataVisualization.Charting.Axis = Nothing
         Select Case axisNode.Attributes("type").Value.ToLower
@@ -625,7 +625,7 @@ Public Class EsMsChart
         End Select
 
         If aix Is Nothing Then Return
-        Dim oTitleNodeOption As System.Xml.XmlElement = axisNode.SelectSingleNode("title")
+        Dim oTitleNodeOption As Xml.XmlElement = axisNode.SelectSingleNode("title")
         If (oTitleNodeOption IsNot Nothing AndAlso oTitleNodeOption.HasAttribute("caption")) Then
             aix.Title = oTitleNodeOption.Attributes("caption").Value
             If Not (axisNode.SelectSingleNode("Font") Is Nothing) Then
@@ -721,8 +721,8 @@ Public Class EsMsChart
         aix.LabelStyle.IsEndLabelVisible = False
 
     End Sub
-    Private Shared Sub ExportTickLabels(ax As Web.UI.DataVisualization.Charting.Axis, axisNode As System.Xml.XmlElement)
-        Dim oTLNode As System.Xml.XmlElement = axisNode.SelectSingleNode("TickLabels")
+    Private Shared Sub ExportTickLabels(ax As Web.UI.DataVisualization.Charting.Axis, axisNode As Xml.XmlElement)
+        Dim oTLNode As Xml.XmlElement = axisNode.SelectSingleNode("TickLabels")
         If (oTLNode Is Nothing) Then Return
         Dim sLabelFormat As String = "", sNumberFormat As String, sNumberFormatLocal As String
         sNumberFormat = GetXmlAttrStr(oTLNode, "NumberFormat", "")
@@ -961,8 +961,8 @@ Public Class EsMsChart
     ''' The chart gets no legend without a legend element or when ifHas is 0; ifHas must be present.
     ''' position 1 to 4 docks top, bottom, left or right, and anything else keeps the default.
     ''' </summary>
-    Private Shared Sub ExportLegend(chartCtl As Web.UI.DataVisualization.Charting.Chart, chartNode As System.Xml.XmlElement)
-        Dim oLegendNodeOption As System.Xml.XmlElement = chartNode.SelectSingleNode("chartOption/legend")
+    Private Shared Sub ExportLegend(chartCtl As Web.UI.DataVisualization.Charting.Chart, chartNode As Xml.XmlElement)
+        Dim oLegendNodeOption As Xml.XmlElement = chartNode.SelectSingleNode("chartOption/legend")
         If (oLegendNodeOption IsNot Nothing) Then
             If oLegendNodeOption.Attributes("ifHas").Value = 0 Then Return
             Dim legend As Web.UI.DataVisualization.Charting.Legend = chartCtl.Legends.Add("Default")
@@ -997,8 +997,8 @@ Public Class EsMsChart
     ''' Returns False when there is no Border child, so the caller can apply its own fallback.
     ''' Otherwise it writes a width, dash style and color, defaulting to 1 px solid black.
     ''' </summary>
-    Private Shared Function SetBorder(ByRef borderParentNode As System.Xml.XmlElement, ByRef borderWidth As Integer, ByRef borderDashStyle As System.Web.UI.DataVisualization.Charting.ChartDashStyle, ByRef borderColor As System.Drawing.Color) As Boolean
-        Dim oBorderNodeOption As System.Xml.XmlElement = borderParentNode.SelectSingleNode("Border")
+    Private Shared Function SetBorder(ByRef borderParentNode As Xml.XmlElement, ByRef borderWidth As Integer, ByRef borderDashStyle As System.Web.UI.DataVisualization.Charting.ChartDashStyle, ByRef borderColor As System.Drawing.Color) As Boolean
+        Dim oBorderNodeOption As Xml.XmlElement = borderParentNode.SelectSingleNode("Border")
         If (oBorderNodeOption Is Nothing) Then Return False
         Dim borderWidth_T As Integer = 1
         Dim borderDashStyle_T As Web.UI.DataVisualization.Charting.ChartDashStyle = Web.UI.DataVisualization.Charting.ChartDashStyle.Solid
@@ -1267,7 +1267,7 @@ Public Class EsMsChart
     ''' A type 0 item reads a cell range. Any other type contributes its inner text as one literal
     ''' item, kept as a string. Categories and values append to the shared lists in call order.
     ''' </summary>
-    Private Shared Sub getValues(ByVal oNodeC As System.Xml.XmlElement, ByVal mArrV As ArrayList, ByVal flag As String, ByRef arrCatagory As ArrayList _
+    Private Shared Sub getValues(ByVal oNodeC As Xml.XmlElement, ByVal mArrV As ArrayList, ByVal flag As String, ByRef arrCatagory As ArrayList _
                                  , ByRef arrValues As ArrayList, Optional ByVal displayBlanksAs As Excel.XlDisplayBlanksAs = Excel.XlDisplayBlanksAs.xlNotPlotted, Optional ByRef numberFormat As String = "", Optional ByRef numberFormatLocal As String = "")
         Dim bNumeric As Boolean
         Dim lCol As Long, lRow As Long, cc As Long, rc As Long
@@ -1290,7 +1290,7 @@ Public Class EsMsChart
             If m_oTpRoot IsNot Nothing Then
                 ' The whole range is treated as dates when its first cell lies inside a template f
                 ' element with bt=3 on the same sheet.
-                Dim oNodeT As System.Xml.XmlElement = m_oTpRoot.SelectSingleNode("ts/t/f[@sh='" & iSheet & "' and @r1<=" & lStartRow & " and @r2>=" & lStartRow & " and @c1<=" & lStartCol & " and @c2>=" & lStartCol & "]")
+                Dim oNodeT As Xml.XmlElement = m_oTpRoot.SelectSingleNode("ts/t/f[@sh='" & iSheet & "' and @r1<=" & lStartRow & " and @r2>=" & lStartRow & " and @c1<=" & lStartCol & " and @c2>=" & lStartCol & "]")
                 If oNodeT IsNot Nothing Then
                     bIsDate = oNodeT.GetAttribute("bt") = 3
                 End If
@@ -1353,7 +1353,7 @@ Public Class EsMsChart
             End If
         End If
     End Sub
-    Private Shared Function GetFontStyle(ByVal fontNode As System.Xml.XmlElement) As Drawing.FontStyle
+    Private Shared Function GetFontStyle(ByVal fontNode As Xml.XmlElement) As Drawing.FontStyle
         ' Style words are matched as lower-case substrings, so "bold italic" sets both flags but
         ' "Bold" sets neither.
         Dim ret As Drawing.FontStyle = FontStyle.Regular

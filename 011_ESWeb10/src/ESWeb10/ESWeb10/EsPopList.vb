@@ -38,9 +38,9 @@ Namespace ESWeb10.ESWeb10
         Private m_iR As Integer
         Private m_iC As Integer
 
-        Private moTpXml As New System.Xml.XmlDocument
-        Private moTpRoot As System.Xml.XmlElement
-        Private moRcXml As New System.Xml.XmlDocument
+        Private moTpXml As New Xml.XmlDocument
+        Private moTpRoot As Xml.XmlElement
+        Private moRcXml As New Xml.XmlDocument
 
         Private msStdFilter As String = ""
         Private m_sFilter As String = ""
@@ -62,7 +62,7 @@ Namespace ESWeb10.ESWeb10
             moTpXml.LoadXml(stps)
             moTpRoot = moTpXml.DocumentElement
         End Sub
-        Public Sub SetTpRoot(ByVal xml As System.Xml.XmlElement)
+        Public Sub SetTpRoot(ByVal xml As Xml.XmlElement)
             moTpRoot = xml
         End Sub
         Public Sub InitForCase(ByVal arrV As ArrayList, ByVal r As Integer, ByVal c As Integer, ByVal filter As String)
@@ -384,11 +384,11 @@ Namespace ESWeb10.ESWeb10
             Dim v As Object
             Dim b As Boolean
             Dim i As Integer
-            Dim rNode As System.Xml.XmlElement
-            Dim dNode As System.Xml.XmlElement = moRcXml.CreateElement("d")
-            Dim fNode As System.Xml.XmlElement
-            Dim tNode As System.Xml.XmlElement
-            Dim rowNode As System.Xml.XmlElement
+            Dim rNode As Xml.XmlElement
+            Dim dNode As Xml.XmlElement = moRcXml.CreateElement("d")
+            Dim fNode As Xml.XmlElement
+            Dim tNode As Xml.XmlElement
+            Dim rowNode As Xml.XmlElement
             Dim sv As String
             Dim disp As String
             Dim paras As String
@@ -566,10 +566,10 @@ Namespace ESWeb10.ESWeb10
             ElseIf m_sFilter = "" Then
                 filter = msStdFilter
             Else
-                Dim xmlDoc As New System.Xml.XmlDocument
-                Dim xmlNodeFrom As System.Xml.XmlNode
-                Dim xmlRoot As System.Xml.XmlElement
-                Dim oRoot As System.Xml.XmlElement
+                Dim xmlDoc As New Xml.XmlDocument
+                Dim xmlNodeFrom As Xml.XmlNode
+                Dim xmlRoot As Xml.XmlElement
+                Dim oRoot As Xml.XmlElement
                 xmlDoc.LoadXml(m_sFilter)
                 xmlRoot = xmlDoc.DocumentElement
                 ' Both strings are loaded into the same XmlDocument. The first root stays an

@@ -111,7 +111,7 @@ Partial Public Class RequestUrl_verify
         Dim oh As Hashtable
         Dim eSheet As IEnumerator
         Dim oSheetNo As Object
-        Dim xeBK As System.Xml.XmlElement
+        Dim xeBK As Xml.XmlElement
         Dim sErrMsg As String = ""
         If arrErrSpec.GetType().Name.ToLower() <> "arraylist" Then
             Return sErrMsg
@@ -160,7 +160,7 @@ Partial Public Class RequestUrl_verify
         Do While eSheet.MoveNext()
             oSheetNo = eSheet.Current
             ' t is 0-based while sh/@i is 1-based: t=0 finds sh[@i=1].
-            Dim xe As System.Xml.XmlElement = xeBK.SelectSingleNode("sh[@i=" & (CInt(oSheetNo.key) + 1) & "]")
+            Dim xe As Xml.XmlElement = xeBK.SelectSingleNode("sh[@i=" & (CInt(oSheetNo.key) + 1) & "]")
             sErrMsg &= vbCrLf & Space(2) & rmFunc(mRm.GetString("S00414"), xe.GetAttribute("n")) & vbCrLf
             oh = oSheetNo.value
             If oh("*") <> "" Then

@@ -107,7 +107,7 @@ Namespace ESWeb10.ESWeb10
             ' With an empty root, Apply finds no child nodes and resets the agent's InputVar to
             ' "".
             If inputRoot Is Nothing Then
-                Dim uio As New System.Xml.XmlDocument
+                Dim uio As New Xml.XmlDocument
                 inputRoot = uio.CreateElement("allInputVars")
             End If
             Dim rng As New xlRng

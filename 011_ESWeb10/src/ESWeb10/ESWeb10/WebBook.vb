@@ -398,7 +398,7 @@ Partial Public Class WebBook
         Dim rtDbLocal As ESRtTableRepo
         Dim oTmprp As cTmp
         Dim oTmprps As cTmpRepo
-        Dim oTSRoot As System.Xml.XmlElement = Nothing
+        Dim oTSRoot As Xml.XmlElement = Nothing
         Dim tpRoot_xml_string As String
         Dim fldIdsHasAutoIdBeforeSave As String
         '默认，为后台cal安全检查取出原tpRoot，框架本身自动对结构进行了修改，应注意这一点
@@ -414,7 +414,7 @@ Partial Public Class WebBook
             Err.Raise(-1, , "web 格式有误 (-2)。")
         End If
 
-        Dim doc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
+        Dim doc As Xml.XmlDocument = New Xml.XmlDocument()
         Try
             doc.LoadXml(sTpRoot)
         Catch exc As Exception
@@ -519,18 +519,18 @@ Partial Public Class WebBook
     '-- Desc: 设置fnode的tpara属性
     '-- Modi: 10/05/03 content改为属性可单独使用, 增加树节点对其他字段值 的支持
     '-------------------------------------------------------------------------
-    Private Sub SetFNodeTPara(ByVal sSpec As String, oFNode As System.Xml.XmlElement)
-        Dim oDoc As New System.Xml.XmlDocument
+    Private Sub SetFNodeTPara(ByVal sSpec As String, oFNode As Xml.XmlElement)
+        Dim oDoc As New Xml.XmlDocument
         Dim dc As String
-        Dim cNodes As System.Xml.XmlNodeList
-        Dim cNode As System.Xml.XmlElement
-        Dim oFRoot As System.Xml.XmlElement
-        Dim ptors As System.Xml.XmlElement
+        Dim cNodes As Xml.XmlNodeList
+        Dim cNode As Xml.XmlElement
+        Dim oFRoot As Xml.XmlElement
+        Dim ptors As Xml.XmlElement
         Dim sPNames As String = ""
 
         oDoc.LoadXml(sSpec)
         oFRoot = oDoc.DocumentElement
-        ptors = CType(oFRoot.SelectSingleNode("params"), System.Xml.XmlElement)
+        ptors = CType(oFRoot.SelectSingleNode("params"), Xml.XmlElement)
         If Not ptors Is Nothing Then
             cNodes = ptors.SelectNodes("*[@paramsymbol=" & CStr(CESEnum_ValueType.field) & "]")
             For Each cNode In cNodes
@@ -668,7 +668,7 @@ Partial Public Class WebBook
     '           as system.xml.xmlnode
 
     Private Function NewNode(ByRef PNode As XmlElement, ByVal tag As String, ByVal ParamArray atts() As Object) As XmlElement
-        Dim doc As System.Xml.XmlDocument
+        Dim doc As Xml.XmlDocument
         Dim oItem As XmlElement
         Dim ic, i As Integer
 
@@ -746,7 +746,7 @@ Partial Public Class WebBook
                     End If
                 End If
             End If
-            Dim oSheet As System.Xml.XmlElement
+            Dim oSheet As Xml.XmlElement
             ' View级属性设置 from esc3        
             If thisBook.canPrintCase Then
                 Dim shetPrintRepo = New ESSheetPropRepo()
@@ -761,10 +761,10 @@ Partial Public Class WebBook
             End If
 
             ' ts 节点的设置
-            oSheet = CType(tpRoot.SelectSingleNode("ts"), System.Xml.XmlElement)
+            oSheet = CType(tpRoot.SelectSingleNode("ts"), Xml.XmlElement)
             Call case_setArea(oSheet, sLockFlds, sHideFlds, thisBook.IsReadOnly, thisBook.bWiIsReadOnly)  '设置表单一致性
             Dim cssNode As XmlElement
-            cssNode = CType(tpRoot.SelectSingleNode("WebContent/css"), System.Xml.XmlElement)
+            cssNode = CType(tpRoot.SelectSingleNode("WebContent/css"), Xml.XmlElement)
             If cssNode IsNot Nothing Then
                 Call setFldCss(oSheet, cssNode)  '设置表单一致性
             End If
@@ -772,8 +772,8 @@ Partial Public Class WebBook
             '前端图表处理
             Dim bkNode As XmlElement
             Dim chartsNode As XmlElement
-            chartsNode = CType(tpRoot.SelectSingleNode("WebContent/charts"), System.Xml.XmlElement)
-            bkNode = CType(tpRoot.SelectSingleNode("WebContent/bk"), System.Xml.XmlElement)
+            chartsNode = CType(tpRoot.SelectSingleNode("WebContent/charts"), Xml.XmlElement)
+            bkNode = CType(tpRoot.SelectSingleNode("WebContent/bk"), Xml.XmlElement)
             If chartsNode IsNot Nothing Then
                 Call setSheetToNo(chartsNode, bkNode) '设置与sheet相关联的折线图的关系
             End If
@@ -781,7 +781,7 @@ Partial Public Class WebBook
             If Not thisBook.IsReadOnly Then          ' 批量修改状态不处理格式
                 Dim stsRoot As XmlElement
                 ' 只用于获取字段格式信息，自动调整数值格式和修正字段长度时需要用到
-                stsRoot = CType(tpRoot.SelectSingleNode("WebContent/sts"), System.Xml.XmlElement)
+                stsRoot = CType(tpRoot.SelectSingleNode("WebContent/sts"), Xml.XmlElement)
                 Call setFldFormat(stsRoot, oSheet)
             End If
 

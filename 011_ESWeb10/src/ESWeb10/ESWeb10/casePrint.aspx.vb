@@ -320,7 +320,7 @@ Partial Public Class CasePrint
 		Dim rtid As String = thisBookData.thisBook.RtId
 		Dim shcount As Integer = 0
 
-		Dim xmlDoc As New System.Xml.XmlDocument()
+		Dim xmlDoc As New Xml.XmlDocument()
 		Dim Str_Prop As String = ""
 		xmlDoc.LoadXml(PrintProp)
 		shcount = xmlDoc.DocumentElement.SelectNodes(String.Format("RT[@RtId='{0}']/Sheet", rtid)).Count
@@ -568,7 +568,7 @@ Partial Public Class CasePrint
 		Temp3 = ""
 
 
-		Dim xmlDoc As New System.Xml.XmlDocument()
+		Dim xmlDoc As New Xml.XmlDocument()
 		Dim printerProp As New Dictionary(Of String, String)
 
 		thisBookKey = Request.QueryString("k")
@@ -688,7 +688,7 @@ Partial Public Class CasePrint
 		thisBookData = CType(Me.mhBookDatas(thisBookKey), BookData)
 		rtid = thisBookData.thisBook.RtId
 		Try
-			Dim propDoc As New System.Xml.XmlDocument()
+			Dim propDoc As New Xml.XmlDocument()
 			propDoc.LoadXml(publicCls.Print_getCasePrintProp(PubWeb.Decrypt(thisBookData.printProp, PubWeb.esSec_op.printXml)))
 			' The count is capped at the number of Sheet nodes stored for this RtId.
 			sheetCount = Math.Min(sheetCount, propDoc.DocumentElement.SelectNodes(String.Format("RT[@RtId='{0}']/Sheet", rtid)).Count)

@@ -36,8 +36,8 @@ Public Class frmSelectUserS
 
     Dim thisstyle As inc.styleInfo
     Dim keyStyle As inc.esKeyNameForGet
-    Private m_oXml As New System.Xml.XmlDocument
-    Private m_oMenuRoot As System.Xml.XmlElement
+    Private m_oXml As New Xml.XmlDocument
+    Private m_oMenuRoot As Xml.XmlElement
 
 
     ''' <summary>

@@ -38,10 +38,10 @@ Partial Public Class RequestUrl_preSaveByXl
         thisBookData = CType(hBookDatas(sBookKey), BookData)
 
         Dim sXmlData As String = Server.UrlDecode(Request.Form("data"))
-        Dim xmlD As New System.Xml.XmlDocument
+        Dim xmlD As New Xml.XmlDocument
         xmlD.XmlResolver = Nothing
         xmlD.LoadXml(sXmlData)
-        Dim root As System.Xml.XmlElement = xmlD.DocumentElement
+        Dim root As Xml.XmlElement = xmlD.DocumentElement
         Try
             localDB.RcXml2LocalDB(root, thisBookData.thisBook.RtId, sBookKey, thisConn.localDba, thisConn.localDBKey, True, True)
         Catch ex As Exception

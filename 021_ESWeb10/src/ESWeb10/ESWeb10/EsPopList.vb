@@ -47,8 +47,8 @@ Partial Public Class EsPopList
 
 	Private m_row As Integer, m_col As Integer
 	Private m_tpDoc As New XmlDocument
-	Private m_tpRoot As System.Xml.XmlElement  '当前Tp的Xml信息中，处理视图的表元素的根节点，如为主表是它本身，如果是子表，是那个parent节点
-	Private m_filterDoc As New System.Xml.XmlDocument
+	Private m_tpRoot As Xml.XmlElement  '当前Tp的Xml信息中，处理视图的表元素的根节点，如为主表是它本身，如果是子表，是那个parent节点
+	Private m_filterDoc As New Xml.XmlDocument
 	Private m_tpXmlFlow As String = ""
 	Private m_tpXmlSelf As String = ""
 	Private m_filterSpec As String = ""
@@ -421,11 +421,11 @@ Partial Public Class EsPopList
 	''' </summary>
 	Private Sub BuildFilterXml()
 		Dim arrFs, filterV
-		Dim tmpTLNode, tmpFLNode, tmpFLFNode, valNode As System.Xml.XmlElement
+		Dim tmpTLNode, tmpFLNode, tmpFLFNode, valNode As Xml.XmlElement
 		Dim ptr As Integer
-		Dim listRoot As System.Xml.XmlElement = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_LIST)
+		Dim listRoot As Xml.XmlElement = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_LIST)
 
-		Dim domain As System.Xml.XmlElement = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & Me.m_fldId & "']"), System.Xml.XmlElement)
+		Dim domain As Xml.XmlElement = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & Me.m_fldId & "']"), Xml.XmlElement)
 		Dim isGrp As Boolean
 		If domain.Attributes.GetNamedItem(ESCONST.g_EO_Xml_ELName_fList_Filter_FilterOnLine) IsNot Nothing Then
 			Dim filterOnLine As String
@@ -436,14 +436,14 @@ Partial Public Class EsPopList
 				filterV = Split(m_extFilter, "|") '目前仅允许外部过滤定义中只有一个标准！！！
 
 				Dim fldName As String
-				Dim listElItm As System.Xml.XmlElement
+				Dim listElItm As Xml.XmlElement
 				Dim treeParams As String
 
 				For ptr = 0 To UBound(arrFs)
 					fldName = CStr(arrFs(ptr))
-					tmpTLNode = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & fldName & "']"), System.Xml.XmlElement)
+					tmpTLNode = CType(m_tpRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & fldName & "']"), Xml.XmlElement)
 
-					listElItm = CType(tmpTLNode.ParentNode, System.Xml.XmlElement)
+					listElItm = CType(tmpTLNode.ParentNode, Xml.XmlElement)
 					isGrp = (listElItm.GetAttribute(ESCONST.g_EO_Xml_ELName_Type) = 4)
 
 					Dim listFid As String '该参数含义：根据当前列表所在的表信息计算的定义的筛选条件
@@ -451,7 +451,7 @@ Partial Public Class EsPopList
 
 					' A second source field with the same list_fid reuses the existing fld node,
 					' so their values collect under one node.
-					tmpFLNode = CType(listRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & listFid & "']"), System.Xml.XmlElement) '表定义的Fld节点
+					tmpFLNode = CType(listRoot.SelectSingleNode(ESCONST.g_EO_XmlEle_fld & listFid & "']"), Xml.XmlElement) '表定义的Fld节点
 					If tmpFLNode Is Nothing Then
 						tmpFLNode = Me.m_filterDoc.CreateElement(ESCONST.g_EO_Xml_E_fld)
 						listRoot.AppendChild(tmpFLNode)
@@ -468,7 +468,7 @@ Partial Public Class EsPopList
 							tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_ListType, 1)
 						End If
 					Else
-						tmpFLFNode = CType(tmpFLNode.ChildNodes(0), System.Xml.XmlElement)
+						tmpFLFNode = CType(tmpFLNode.ChildNodes(0), Xml.XmlElement)
 					End If
 
 					If IsArray(filterV) Then
@@ -492,7 +492,7 @@ Partial Public Class EsPopList
 									tmpFLNode.AppendChild(tmpFLFNode)
 									tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_Type, CStr(i + 1))
 								Else
-									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), System.Xml.XmlElement)
+									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), Xml.XmlElement)
 								End If
 							End If
 
@@ -635,9 +635,9 @@ Partial Public Class EsPopList
 			If m_tpXmlSelf = "" Then
 				c = m_tpXmlFlow '跑状态迁移处理流程时，使用它
 			Else
-				Dim tmpDoc As New System.Xml.XmlDocument
-				Dim selfRoot As System.Xml.XmlElement, flowRoot As System.Xml.XmlElement
-				Dim lastNode As System.Xml.XmlNode
+				Dim tmpDoc As New Xml.XmlDocument
+				Dim selfRoot As Xml.XmlElement, flowRoot As Xml.XmlElement
+				Dim lastNode As Xml.XmlNode
 
 				tmpDoc.LoadXml(m_tpXmlSelf)
 				selfRoot = tmpDoc.DocumentElement
