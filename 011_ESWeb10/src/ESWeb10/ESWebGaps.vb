@@ -153,16 +153,14 @@ Namespace ESWeb10.ESWeb10
             Return s
         End Function
 
-        ''' <summary>Key of a cell: sheet, row and column joined by dashes, "2-10-3".</summary>
+        ''' <summary>Key of a cell: EsWebPushResult's, "2-10-3".</summary>
         Public Function joinId(ByVal sh As Integer, ByVal r As Long, ByVal c As Long) As String
-            Return sh.ToString & "-" & r.ToString & "-" & c.ToString
+            Return EsWebPushResult.joinId(sh, r, c)
         End Function
 
-        ''' <summary>The result entry of a cell (sheet, row, column), made with t, r and c when first pushed.</summary>
+        ''' <summary>The result entry of a cell: EsWebPushResult's.</summary>
         Friend Function PushIn(ByVal h As Hashtable, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer) As Hashtable
-            Dim k As String = joinId(sh, r, c)
-            If Not h.ContainsKey(k) Then h.Add(k, New Hashtable From {{"t", sh}, {"r", r}, {"c", c}})
-            Return h(k)
+            Return EsWebPushResult.PushIn(h, sh, r, c)
         End Function
 
         ''' <summary>

@@ -4,7 +4,7 @@ Namespace ESWeb10.ESWeb10
 Friend Class EsWebPushResult
     Implements IPushResult
 
-    Private Function joinId(sh As Integer, r As Long, c As Long) As String
+    Friend Shared Function joinId(sh As Integer, r As Long, c As Long) As String
         ' Dashes keep keys distinct, e.g. sheet 2, row 10, column 3 gives "2-10-3", not "2103".
         Return sh.ToString & "-" & r.ToString & "-" & c.ToString
     End Function
@@ -13,7 +13,7 @@ Friend Class EsWebPushResult
     ''' Repeated pushes for one cell reuse its existing table, so later props merge into it; t, r
     ''' and c are set only when the cell is first seen.
     ''' </summary>
-    Private Function PushIn(ByRef h As Hashtable, sh As Integer, r As Integer, c As Integer) As Hashtable
+    Friend Shared Function PushIn(ByRef h As Hashtable, sh As Integer, r As Integer, c As Integer) As Hashtable
         Dim k As String = joinId(sh, r, c)
         Dim o As Hashtable
         If h.ContainsKey(k) Then
