@@ -183,14 +183,10 @@ public partial class ESUserRepo : BOSet
         int n = Int32.Parse(rows.Split(',')[0]);
 
         BOTable tb = this.SubTable(key);
-        tb.SetFilter("UserId", boClone.Id);
-        // No role rows, or a failed list, leaves every flag at its default.
-        if (false == tb.GetList()) return;
-        if (0 == tb.RecordNum) return;
 
         boClone.IsAdministrator = tb.GetFldValue<Int32>("IsAdmin", n) == 1;
         boClone.IsDesigner = boClone.IsAdministrator || tb.GetFldValue<Int32>("IsDesigner", n) == 1;
-        boClone.IsOwner = boClone.IsAdministrator || tb.GetFldValue<Int32>("IsOwner") == 1;
+        boClone.IsOwner = boClone.IsAdministrator || tb.GetFldValue<Int32>("IsOwner", n) == 1;
         boClone.IsDeptAdmin = boClone.IsAdministrator || tb.GetFldValue<Int32>("IsDeptAdmin", n) == 1;
         boClone.IsProcAdmin = boClone.IsAdministrator || tb.GetFldValue<Int32>("IsProcAdmin", n) == 1;
         boClone.IsNoticeAdmin = boClone.IsAdministrator || tb.GetFldValue<Int32>("IsNoticeAdmin", n) == 1;

@@ -1098,7 +1098,7 @@ public partial class ESUserRepo : BOSet
     public ESUsers GetAllDesigner(int userId, int deptId, int orgId)
     {
         ClearValuesAndFilter();
-        if (!GetList(true, false, "", true))
+        if (!GetList(true, false, "", false, "", "ES_v_UserSysRole"))
         {
             return null;
         }

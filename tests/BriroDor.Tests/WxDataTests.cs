@@ -103,6 +103,34 @@ namespace ES_Tests
         }
 
         [Fact]
+        public void TheDesignersHoldAnAdministratorButNotAPlainUser()
+        {
+            ESUser admin = db.NewUserInRole("Pw-12345", "Administrators");
+            ESUsers designers = EsWxSimpleQryManager.GetDesigners(st);
+            Assert.NotNull(designers);
+            Assert.True(designers.ContainsId(admin.Id));
+            Assert.False(designers.ContainsId(st.loginInfo.userId));
+        }
+
+        [Fact]
+        public void ATableNotYetRegisteredFromTheDataSourceIsListedAndARegisteredOneIsNot()
+        {
+            string reged = db.Unique("es_tests_reg"), free = db.Unique("es_tests_free");
+            EsDatabase.Exec(db.Dba(), "create table " + reged + " (Id int)");
+            EsDatabase.Exec(db.Dba(), "create table " + free + " (Id int)");
+            EsWxDataSourceESManager m = new EsWxDataSourceESManager();
+            cESDataSource ds = new cESDataSource { Name = db.Unique("ds"), DsType = CESEnum_DsType.AppDb, Db = EsDatabase.AppDb };
+            Assert.True(m.Save(ds, st), m.Err.ErrDescription);
+            ESDBTables dts = new ESDBTables { new ESDBTable { Name = reged, RealName = reged, FdsName = ds.Name, Created = true } };
+            Assert.True(m.RegDsTables(st, ds.Id, dts), m.Err.ErrDescription);
+
+            EsWxDsTables notReged = m.GetTablesNotReged(st, ds.Id, ds.Name);
+            Assert.True(notReged != null, m.Err.ErrDescription);
+            Assert.Contains(notReged, t => t.RealName == free);
+            Assert.DoesNotContain(notReged, t => t.RealName == reged);
+        }
+
+        [Fact]
         public void ATableOfTheApplicationIsReadWithItsFields()
         {
             ESDBTable dt = new EsWxDataTablesESManager().GetAll(st, 0).SingleOrDefault(t => t.RealName == table.Name);

@@ -80,7 +80,7 @@ namespace ES_Tests
         }
 
         /// <summary>A user of the application database, saved as the user manager saves one.</summary>
-        public ESUser NewUser(string pwd, int accState = 0)
+        public ESUser NewUser(string pwd, int accState = 0, ES9CsV2.ESRole role = null)
         {
             ESUserRepo repo = new ESUserRepo();
             repo.Connect(App, "", "");
@@ -89,8 +89,20 @@ namespace ES_Tests
             u.Name = "User " + u.Login;
             u.Pwd = pwd;
             u.AccState = accState;
-            Assert.True(repo.Save(ref u), repo.ErrDescription);
+            if (role != null) u.Roles.Add(role.Name, new ESUserRole { RoleId = role.Id, RoleName = role.Name, DeptScope = 0 }, role.Id);
+            Assert.True(repo.Save(ref u, false, false, role != null), repo.ErrDescription);
             return u;
+        }
+
+        /// <summary>A user of the application database in the role roleName (a built-in one: Administrators gives an
+        /// administrator and designer), saved as the user pages save a user with roles.</summary>
+        public ESUser NewUserInRole(string pwd, string roleName)
+        {
+            ESFramework.Core.ESRoleRepo roles = new ESFramework.Core.ESRoleRepo();
+            roles.Connect(App, "", "");
+            ES9CsV2.ESRole role = roles.GetOne(roleName);
+            Assert.True(role != null, roles.ErrDescription);
+            return NewUser(pwd, 0, role);
         }
 
         /// <summary>The application's connection state once user u has logged in.</summary>

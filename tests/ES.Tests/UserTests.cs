@@ -36,6 +36,22 @@ namespace ES_Tests
         }
 
         [Fact]
+        public void AMemberOfTheAdministratorsRoleIsAnAdministratorAndDesignerAndAnotherUserIsNeither()
+        {
+            ESUser admin = db.NewUserInRole("Pw-12345", "Administrators");
+            ESUser other = db.NewUser("Pw-12345");
+
+            ESUserRepo repo = new ESUserRepo();
+            repo.Connect(db.App, "", "");
+            ESUser read = repo.GetOne(admin.Id, null, true);
+            Assert.True(read.IsAdministrator);
+            Assert.True(read.IsDesigner);
+            read = repo.GetOne(other.Id, null, true);
+            Assert.False(read.IsAdministrator);
+            Assert.False(read.IsDesigner);
+        }
+
+        [Fact]
         public void PasswordShorterThanTheGlobalMinimumIsNotSaved()
         {
             EsDatabase.Exec(db.Dba(), "update ES_GlobalSafe set PwdMinLen = 8 where Id = 1");

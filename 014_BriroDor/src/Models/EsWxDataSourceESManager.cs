@@ -95,7 +95,7 @@ namespace BriroDor.Models
                 return null;
             }
             ESDBTableRepo tabRepo = ConnectTables(st);
-            ESDBTables reged = tabRepo.GetAll(new CESType_FilterTable { dsId = dsId, simpleInfo = true }, false);
+            ESDBTables reged = tabRepo.GetAll(new CESType_FilterTable { dsId = dsId }, false);
             if (reged == null)
             {
                 LastError.SetError(tabRepo.ErrNumber, tabRepo.ErrDescription);

@@ -18,16 +18,10 @@ namespace BriroDor.Models
         {
             ESUserRepo repo = new ESUserRepo();
             repo.Connect(st);
-            ESUsers all = repo.GetAll();
-            if (all == null)
+            ESUsers users = repo.GetAllDesigner(0, 0, 0);
+            if (users == null)
             {
                 LastError.SetError(repo.ErrNumber, repo.ErrDescription);
-                return null;
-            }
-            ESUsers users = new ESUsers();
-            foreach (ESUser u in all.Where(u => u.IsDesigner))
-            {
-                users.Add(u.Login.ToLower(), u, u.Id);
             }
             return users;
         }

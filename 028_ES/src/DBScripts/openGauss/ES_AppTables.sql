@@ -3824,16 +3824,22 @@ create or replace view ES_v_WxWorkItems as
 select a.*
 from ES_WorkItems a
 ;
--- The role that InitX updates by name, and the user Admin (id 1) that ResetAdminPwd resets; an empty
--- UserPwd is the code's "no password" (ESUser1.CheckPwd).
-insert into ES_Role (RoleId, RoleName, BuiltIn) select 1, 'Administrators', 1 where not exists (select 1 from ES_Role where RoleName = 'Administrators')
+-- The built-in roles the code names: Everyone (role 1, which grants take for every user) and Administrators
+-- (role 2, which the user pages give Admin and InitX updates by name), Creator, Dept Admin, Doc Admin, DB Admin and
+-- DataAnalysis; and the user Admin (id 1) that ResetAdminPwd resets; an empty UserPwd is the code's "no password"
+-- (ESUser1.CheckPwd).
+insert into ES_Role (RoleId, RoleName, BuiltIn)
+select v.RoleId, v.RoleName, 1
+from (values (1, 'Everyone'), (2, 'Administrators'), (3, 'Creator'), (4, 'Dept Admin'), (5, 'Doc Admin'), (6, 'DB Admin'),
+    (7, 'DataAnalysis')) v (RoleId, RoleName)
+where not exists (select 1 from ES_Role r where r.RoleName = v.RoleName or r.RoleId = v.RoleId)
 ;
 insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState) select 1, 0, 1, 'Admin', 'Admin', '', 0 where not exists (select 1 from ES_User where UserId = 1)
 ;
-insert into ES_UserRole (UserId, RoleId) select 1, 1 where not exists (select 1 from ES_UserRole where UserId = 1 and RoleId = 1)
+insert into ES_UserRole (UserId, RoleId) select 1, 2 where not exists (select 1 from ES_UserRole where UserId = 1 and RoleId = 2)
 ;
 -- Role and user ids go on from these (ES_SysId 3 SysIdRoleId, 4 SysIdUserId).
-insert into ES_SysId (idName, maxId) select 3, 1 where not exists (select 1 from ES_SysId where idName = 3)
+insert into ES_SysId (idName, maxId) select 3, 7 where not exists (select 1 from ES_SysId where idName = 3)
 ;
 insert into ES_SysId (idName, maxId) select 4, 1 where not exists (select 1 from ES_SysId where idName = 4)
 ;
@@ -4060,13 +4066,21 @@ select d.DeptId, o.DeptId as OrgId, o.DeptNo as OrgNo, o.DeptName as OrgName, o.
 from ES_Dept d
 left join lateral (select x.* from ES_Dept x where x.IsOrg = 1 and d.Path like x.Path || '%' order by length(x.Path) desc limit 1) o on true
 ;
--- ES_v_UserSysRole: the code names no source for the system role flags; NULL here.
+-- ES_v_UserSysRole: a user's system role flags from the built-in roles the code names for them: Administrators
+-- (IsAdmin; ESUserRepo then gives an administrator every other flag), Dept Admin (IsDeptAdmin; the department pages'
+-- administrators), Doc Admin (IsDocAdmin; DMController.GetRepoAdmin), DB Admin (IsDBAdmin). The code names no role
+-- for the other flags; NULL here.
 create or replace view ES_v_UserSysRole as
-select u.UserId, cast(null as int) as IsAdmin, cast(null as int) as IsDesigner, cast(null as int) as IsDeptAdmin, cast(null as int) as IsDBAdmin,
-    cast(null as int) as IsAuthAdmin, cast(null as int) as IsProcAdmin, cast(null as int) as IsNoticeAdmin, cast(null as int) as IsDocAdmin,
+select u.UserId, max(case when r.RoleName = 'Administrators' then 1 end) as IsAdmin, cast(null as int) as IsDesigner,
+    max(case when r.RoleName = 'Dept Admin' then 1 end) as IsDeptAdmin, max(case when r.RoleName = 'DB Admin' then 1 end) as IsDBAdmin,
+    cast(null as int) as IsAuthAdmin, cast(null as int) as IsProcAdmin, cast(null as int) as IsNoticeAdmin,
+    max(case when r.RoleName = 'Doc Admin' then 1 end) as IsDocAdmin,
     cast(null as int) as IsDocUser, cast(null as int) as IsOwner, cast(null as int) as IsLogAdmin, cast(null as int) as IsNFSAdmin,
     cast(null as int) as IsDeptNFSAdmin, cast(null as int) as IsAIUser
 from ES_User u
+left join ES_UserRole ur on ur.UserId = u.UserId
+left join ES_Role r on r.RoleId = ur.RoleId and r.BuiltIn = 1
+group by u.UserId
 ;
 create or replace view ES_v_UserMgr as
 select m.UserId, m.MgrId

@@ -276,6 +276,16 @@ begin
 end
 $$ language plpgsql
 ;
+-- ESDataSourceRepo.GetLocalTables runs SQL Server's "sp_tables": the tables and views of the database (its schema here),
+-- owned by dbo as there.
+create or replace function sp_tables() returns table (TABLE_QUALIFIER varchar, TABLE_OWNER varchar, TABLE_NAME varchar,
+    TABLE_TYPE varchar, REMARKS varchar) as $$
+    select cast(t.table_schema as varchar), cast('dbo' as varchar), cast(t.table_name as varchar),
+        cast(case when t.table_type = 'VIEW' then 'VIEW' else 'TABLE' end as varchar), cast(null as varchar)
+    from information_schema.tables t
+    where t.table_schema = current_schema() and t.table_type in ('BASE TABLE', 'VIEW')
+$$ language sql stable
+;
 -- ES_Dept stands in every database: an application's departments, and ESSystem's global ones.
 create table if not exists ES_Dept (
     DeptNo varchar,
