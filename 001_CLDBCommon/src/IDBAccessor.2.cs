@@ -64,11 +64,14 @@ namespace CLDBCommon
             return m_conn;
         }
 
-        /// <summary>A server connection goes back to the pool between statements outside a transaction.</summary>
+        /// <summary>A server connection goes back to the pool between statements outside a transaction, but for one that
+        /// filled a temp table: the next statement reads it in the same session (the pool drops it afterwards).</summary>
         private void Done()
         {
-            if (m_server && m_trans == null && m_conn != null) { m_conn.Dispose(); m_conn = null; }
+            if (m_server && m_trans == null && m_conn != null && !m_keepSession) { m_conn.Dispose(); m_conn = null; }
         }
+
+        private bool m_keepSession;
 
         private DbCommand Command(string sql, cESParams ps, int row = 0)
         {
@@ -76,6 +79,7 @@ namespace CLDBCommon
             int n = 0;
             string text = SqlServerDialect.Placeholders(sql, i => "@p" + (i + 1), ref n);
             if (m_server) text = SqlServerDialect.ToPostgreSql(text);
+            m_keepSession = m_server && SqlServerDialect.FillsTempTable(text);
             DbCommand cmd = Conn().CreateCommand();
             cmd.CommandText = text;
             cmd.Transaction = m_trans;

@@ -17,7 +17,8 @@ namespace CLDBCommon
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
     /// enable_ignore_case_in_dquotes), and drops dbo., the linked-server mark @., and the hints
-    /// with (nolock) and (rowlock,nolock). Install gives each
+    /// with (nolock) and (rowlock,nolock); a temp table #name or ##name to pg_temp.name, and the row
+    /// number identity(int,1,1) of a SELECT … INTO to row_number() over (). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
     /// as SQL Server converts literals.
@@ -119,6 +120,12 @@ namespace CLDBCommon
             return "select * from " + name + "(" + args + ")";
         }
 
+        /// <summary>Whether the statement (already rewritten) fills a temp table, which the next statement of its session reads.</summary>
+        internal static bool FillsTempTable(string pgSql)
+        {
+            return System.Text.RegularExpressions.Regex.IsMatch(pgSql, @"\b(into|table)\s+pg_temp\.", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+        }
+
         public static string ToPostgreSql(string sql)
         {
             sql = ProcedureCall(sql) ?? sql;
@@ -180,6 +187,15 @@ namespace CLDBCommon
                     // T-SQL's "delete T where …" and "delete a from T a where …" take FROM first.
                     System.Text.RegularExpressions.Match d = s_delete.Match(sql, e);
                     if (d.Success) { sb.Append("delete from "); i = d.Groups[2].Success ? d.Groups[2].Index : d.Groups[1].Index; prev = "from"; continue; }
+                }
+                // A temp table (#name, ##name) lives in the session's pg_temp; SELECT identity(type, seed, step) numbers its rows.
+                if (w[0] == '#') { sb.Append("pg_temp.").Append(w.TrimStart('#')); i = e; prev = wl; continue; }
+                if (wl == "identity" && At(sql, call, "(") && sql.IndexOf(')', call) > 0 && sql.Substring(call, sql.IndexOf(')', call) - call).Split(',').Length == 3)
+                {
+                    sb.Append("row_number() over ()");
+                    i = sql.IndexOf(')', call) + 1;
+                    prev = wl;
+                    continue;
                 }
                 if (wl == "dbo" && next.StartsWith(".")) { i = e + 1; continue; }
                 if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }

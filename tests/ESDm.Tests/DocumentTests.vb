@@ -67,7 +67,7 @@ Public Class DocumentTests
         Dim repo As DmRepository = repos.NewRepository(st)
         Dim work As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("ESDm.Tests.find"))
         IO.Directory.CreateDirectory(work)
-        For Each name As String In {"Plan A", "Plan B", "Plan C", "Report"}
+        For Each name As String In {"Plan A", "Plan B", "Plan C", "Plan D", "Plan E", "Plan F", "Report"}
             Dim local As String = IO.Path.Combine(work, name & ".txt")
             IO.File.WriteAllText(local, name)
             Dim doc As New DmDoc(st)
@@ -80,10 +80,13 @@ Public Class DocumentTests
             .FileName = "", .CheckInName = "", .CheckInMes = ""}
         Dim rowCount As Integer
         Assert.True(docs.FindAll(2, 1, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
-        Assert.Equal(3, rowCount)
+        Assert.Equal(6, rowCount)
         Assert.Equal({"Plan A", "Plan B"}, docs.List.Select(Function(d) d.docName).ToArray())
+        ' A middle page is numbered in a temp table (#Qry), the last one read from the end.
         Assert.True(docs.FindAll(2, 2, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
-        Assert.Equal({"Plan C"}, docs.List.Select(Function(d) d.docName).ToArray())
+        Assert.Equal({"Plan C", "Plan D"}, docs.List.Select(Function(d) d.docName).ToArray())
+        Assert.True(docs.FindAll(2, 3, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
+        Assert.Equal({"Plan E", "Plan F"}, docs.List.Select(Function(d) d.docName).ToArray())
 
         ' Someone without rights on the repository finds nothing.
         docs.findCond.UserId = repos.User().Id
