@@ -737,9 +737,9 @@ public static class Pubfunc
     public static String GetPureFileName(String fileSpec, ref String path)
     {
         String rs = "";
-        // Only the current platform's separator is looked for. On Windows a "/" path is treated as
-        // a bare file name.
-        int pos = fileSpec.LastIndexOf(System.IO.Path.DirectorySeparatorChar);
+        // The platform's separator and "\\", which the programs join their paths with (on Windows
+        // the same); a "/" path is a bare file name on Windows.
+        int pos = fileSpec.LastIndexOfAny(new[] { System.IO.Path.DirectorySeparatorChar, '\\' });
         if (pos >= 0)
         {
             path = fileSpec.Substring(0, pos);
