@@ -79,6 +79,8 @@ public class DownloadTests
             Run(host, "9.2.5", "9.2.6");
 
             Assert.Contains("从当前版本到版本 [9.2.6] 不能自动升级，请运行补丁程序。", string.Join("\n", host.Shown));
+            // The error window's labels come from the program's string table.
+            Assert.Contains("frmPub_EchoError: 错误代码：", string.Join("\n", host.Shown));
             Assert.False(File.Exists(Path.Combine(ToolHost.ProgramDir, "upg.ini")));
         }
     }

@@ -50,6 +50,8 @@ public class PackTests
             ToolHost.Start(typeof(frmAu_Pack).Assembly, "modMain", "21.1.5", "0");
 
             Assert.Contains("有 [1] 个文件未能更新，本次升级未成功。更新失败的文件是 [ESMissing.dll]。", string.Join("\n", host.Shown));
+            // The error window's labels come from the program's string table.
+            Assert.Contains("frmPub_EchoError: 错误代码：", string.Join("\n", host.Shown));
             Assert.Contains("version=\"21.1.0\"", LocalVersion());
         }
     }

@@ -72,6 +72,8 @@ public class CreateDBTests : IDisposable
         {
             string shown = string.Join("\n", host.Shown);
             Assert.True(shown.Contains("no licence is registered"), shown);
+            // The main window's labels come from the program's string table.
+            Assert.Contains("frmSys_SelectDB: 选择数据库安装目录:", shown);
         }
         Assert.Equal("", Result());
         Assert.Equal("ESApp1", Dba("ESSystem").ExecQuery("select Db from ES_Application where AppId = 1").get_fieldsText(0));

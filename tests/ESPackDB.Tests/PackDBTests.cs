@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Windows.Forms;
 using CLDBCommon;
 using ES_Pub_Functions;
 using ES_Tests;
@@ -60,5 +61,15 @@ public class PackDBTests
         Assert.Equal("21.1.5", m_db.Dba("ESUpg").ExecQuery("select version from updateInfo").get_fieldsText(0));
         Assert.Contains("upgrade " + EsDatabase.AppDb + " ok",
             File.ReadAllText(Path.Combine(target, "dblog", "ESPackDB_" + EsDatabase.AppDb + "_21.1.5.log")));
+    }
+
+    [Fact]
+    public void TheWindowShowsItsTitleFromTheStringTable()
+    {
+        using (ESPackDB.frmSys_PackDB window = new ESPackDB.frmSys_PackDB())
+        {
+            window.ShowAndReturn();
+            Assert.Equal("服务器数据库升级补丁", ToolHost.Get<Label>(window, "label1").Text);
+        }
     }
 }
