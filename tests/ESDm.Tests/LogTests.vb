@@ -38,5 +38,12 @@ Public Class LogTests
 
         rs = logs.GetAll(repo.repositoryId, CESENUM_DMLOG_OBJTYPE.kObjIsRepository)
         Assert.Equal(3, rs.rowCount)
+        ' The entries' names come from the library's string table.
+        Dim funcs As New List(Of String)
+        While Not rs.eof
+            funcs.Add(rs.fieldsText("FUNC_NAME"))
+            rs.MoveNext()
+        End While
+        Assert.Contains("文档库-新建", funcs)
     End Sub
 End Class

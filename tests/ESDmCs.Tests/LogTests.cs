@@ -36,13 +36,17 @@ namespace ESDmCs.Tests
             IESRecordset rs = logs.GetAll(doc.DocId, CESENUM_DMLOG_OBJTYPE.kObjIsDoc, ref rowCount, 0, 1, "OP_TIME", 1);
             Assert.True(rs != null, logs.ErrDescription);
             List<int> ops = new List<int>();
+            List<string> funcs = new List<string>();
             while (!rs.eof)
             {
                 ops.Add(rs.get_fieldsInt("OP_TYPE", 0));
+                funcs.Add(rs.get_fieldsText("FUNC_NAME", ""));
                 Assert.Equal(u.Name, rs.get_fieldsText("USER_NAME", ""));
                 rs.MoveNext();
             }
             Assert.Equal(new[] { (int)CESENUM_DMLOG_OPTYPE.kDmLogOpAdd, (int)CESENUM_DMLOG_OPTYPE.kDmLogOpCheckOut }, ops.ToArray());
+            // The entries' names come from the library's string table.
+            Assert.Equal(new[] { "文档-新建", "文档-检出" }, funcs.ToArray());
             rs = logs.GetAll(repo.RepositoryId, CESENUM_DMLOG_OBJTYPE.kObjIsRepository, ref rowCount);
             Assert.Equal(3, rs.rowCount);
         }
