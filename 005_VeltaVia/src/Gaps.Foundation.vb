@@ -1,0 +1,140 @@
+Namespace Global.ESEventProvider
+    ''' <summary>The names and separators of the case's local tables and of its rule SQL (XlCaseBook, CVbaPub).</summary>
+    Public Module ESConst
+        ''' <summary>A local table's key column (the case's kk) and row number.</summary>
+        Public Const MainFieldName As String = "kk"
+        Public Const RowId As String = "rn"
+        ''' <summary>"Table.Field" names a field of one table.</summary>
+        Public Const c_TblFldSprtr As String = "."
+        ''' <summary>The list items "tableId:fieldId" and the list separator.</summary>
+        Public Const c_RuntTabFldValSrpt As String = ":"
+        Public Const c_ssprtr As String = ","
+        ''' <summary>Wraps each name of a list of view classes.</summary>
+        Public Const SPLIT_CHAR1 As String = "|"
+        ''' <summary>The table id in SignString.ESMainValueExpTemplate.</summary>
+        Public Const MainValue As String = "${_mv}"
+
+        ''' <summary>The local table of a table id, and the key as a parameter.</summary>
+        Public NotInheritable Class SignString
+            Public Const ESMainValueExpTemplate As String = "ESTAB_" & MainValue
+            Public Const ESKey As String = "?"
+        End Class
+
+        ''' <summary>The marks in the sensitive-field SQL templates: the local table, the key and the values (${_mv_N_}).</summary>
+        Public NotInheritable Class NewSignString
+            Public Const ESMainValueExp As String = "${_mt_tb}"
+            Public Const ESKey As String = "${_ka}"
+            Public Const ESValue As String = "${_mv_"
+        End Class
+    End Module
+End Namespace
+
+''' <summary>The ids of the dictionary dialogs' texts (frmAdm_StdTree); LoadEsError gives the id.</summary>
+Public NotInheritable Class ESStd
+    Public ReadOnly LoadEsError As String
+
+    Private Sub New(id As String)
+        LoadEsError = id
+    End Sub
+
+    Public Shared ReadOnly cs1 As New ESStd("cs1")
+    Public Shared ReadOnly csASCCharCode As New ESStd("csASCCharCode")
+    Public Shared ReadOnly csBuPaiXu As New ESStd("csBuPaiXu")
+    Public Shared ReadOnly csCodeZhi As New ESStd("csCodeZhi")
+    Public Shared ReadOnly csCuoWuBuCunZaiWu As New ESStd("csCuoWuBuCunZaiWu")
+    Public Shared ReadOnly csDESCCharCode As New ESStd("csDESCCharCode")
+    Public Shared ReadOnly csDispZhi As New ESStd("csDispZhi")
+    Public Shared ReadOnly csGridName As New ESStd("csGridName")
+    Public Shared ReadOnly csGridRtnFld As New ESStd("csGridRtnFld")
+    Public Shared ReadOnly csNo As New ESStd("csNo")
+    Public Shared ReadOnly csParent型 As New ESStd("csParent型")
+    Public Shared ReadOnly csShunXu As New ESStd("csShunXu")
+    Public Shared ReadOnly csXinJieDianBuNengYuYuanJieDianXiangTong As New ESStd("csXinJieDianBuNengYuYuanJieDianXiangTong")
+    Public Shared ReadOnly csZhiShouSuoCunZhiBiaoBiXu As New ESStd("csZhiShouSuoCunZhiBiaoBiXu")
+    Public Shared ReadOnly cs修改节点 As New ESStd("cs修改节点")
+    Public Shared ReadOnly cs添加子节点失败 As New ESStd("cs添加子节点失败")
+    Public Shared ReadOnly cs添加节点失败 As New ESStd("cs添加节点失败")
+    Public Shared ReadOnly cs码推导型 As New ESStd("cs码推导型")
+    Public Shared ReadOnly cs级型 As New ESStd("cs级型")
+    Public Shared ReadOnly cs请输入Name As New ESStd("cs请输入Name")
+    Public Shared ReadOnly cs返回值 As New ESStd("cs返回值")
+End Class
+
+''' <summary>The columns of the template rights grid (frmDgn_TmpProp): column N-1 holds c_mN.</summary>
+Public Enum AuthGrdcolEnum
+    c_m2_iUserOrRoleName = 1
+    c_m4_iDeptIds = 3
+    c_m5_iDeptNames = 4
+    c_m7_iC = 6
+    c_m8_iU = 7
+    c_m9_iD = 8
+    c_m10_iR = 9
+    c_m11_iPrt = 10
+    c_m12_iCanLock = 11
+    c_m13_iCanUnlock = 12
+    c_m14_iSaveLoc = 13
+    c_m15_iExport = 14
+    c_m16_iInitData = 15
+    c_m17_iDeleteDetails = 16
+    c_m18_iInitPic = 17
+    c_m19_iCanWatchProc = 18
+    c_m20_iReadScope = 19
+    c_m21_iPartInProc = 20
+    c_m22_iFillBySub = 21
+    c_m23_iFillBySuper = 22
+    c_m24_iFillFlds = 23
+    c_m25_iHiddenFlds = 24
+    c_m26_iAuthId = 25
+    c_m27_iUserOrRoleId = 26
+    c_m28_iSelfUpd = 27
+    c_m29_iScopeReadByFlds = 28
+    c_m30_iScopeReadExpSpec = 29
+    c_m31_iScopeReadExpDesc = 30
+    c_m32_iAuthType = 31
+End Enum
+
+''' <summary>The menu items of the host's case and field menus, which the facade shows, hides and renames.</summary>
+Public Enum CESEnum_MenuPara
+    ApplyRule
+    AttachActionFld
+    BatchPrintCase
+    CaseEdit
+    CaseRedo
+    CaseSave
+    CaseSaveAs
+    DeletePic
+    FillDate
+    FillDateNow
+    FillDelColumn
+    FillDelRow
+    FillDropDown
+    FillInsColumn
+    FillInsRow
+    FillLink
+    FillLinkSaveAs
+    FillMerge
+    FillNextPage
+    FillPicture
+    FillPopup
+    FillPrevPage
+    FillPrint
+    FillRadioCheckBox
+    FillRelatedDocs
+    FillTempSave
+    FillUnMerge
+    FillUntreadWI
+    FldProp
+    GatherFingerprint
+    RulesCheck
+    SaveLocal
+    ShowPic
+End Enum
+
+''' <summary>The fields of the host's operator (g_oOperator.Field): its id and the active row or column range.</summary>
+Public Enum OprFld
+    OpId
+    OpRowColActRng
+    OpRowColRngLeft
+    OpRowColSheetId
+    OpRowColshtIdx
+End Enum
