@@ -138,3 +138,6 @@ Public Enum OprFld
     OpRowColSheetId
     OpRowColshtIdx
 End Enum
+
+''' <summary>The facade's event when the host's Excel closes (CveltaVia.onCloseExcel).</summary>
+Public Delegate Sub onCloseExcelEventHandler()

@@ -1,10 +1,10 @@
 ' The product hides some of its strings (captions, keys, SQL pieces) behind decoders whose tables are not in the
 ' repository. These stand-ins only let the files that call them build: they decode nothing, and a call fails, naming
 ' the decoder it stands for.
-Namespace er1bJTx417qFmiRA5k
+Namespace Global.er1bJTx417qFmiRA5k
     Friend NotInheritable Class e0je9nixPIJOcbKlXA
         Friend Shared Function eZ4PBJm4t(id As Integer) As String
-            Throw HiddenString.Absent("er1bJTx417qFmiRA5k.e0je9nixPIJOcbKlXA.eZ4PBJm4t", id)
+            Throw VeltaVia.HiddenString.Absent("er1bJTx417qFmiRA5k.e0je9nixPIJOcbKlXA.eZ4PBJm4t", id)
         End Function
     End Class
 End Namespace
@@ -43,12 +43,12 @@ Friend Module HiddenString
     End Function
 End Module
 
-Namespace ChTW.My.appResources
+Namespace Global.ChTW.My.appResources
     ''' <summary>A resource set of frmDgn_RuleQry that is not in the repository: its texts are looked up in this
     ''' library's own resources, and an absent one is empty.</summary>
     Friend NotInheritable Class appResources
         Friend Shared Function GetString(name As String) As String
-            Return ResourceControl.LoadResString(name)
+            Return VeltaVia.ResourceControl.LoadResString(name)
         End Function
     End Class
 End Namespace

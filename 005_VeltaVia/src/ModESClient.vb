@@ -1,6 +1,6 @@
 Option Compare Text
 Imports System.Xml
-Module ModESClient
+Partial Module ModESClient
 ''' <summary>
 ''' A delegate passed to SetTimer must stay referenced while the timer runs, because the garbage
 ''' collector cannot see the copy held by Windows.

@@ -56,8 +56,8 @@ L1:
     ''' There is no error handler here, so a failed lookup reaches the caller as an exception rather
     ''' than as Nothing.
     ''' </summary>
-    Shared Function GetTabs_new_(ByVal rtId As String, Optional ByVal tId As Int32 = 0) As ESBasic.ESRtTables
-        Dim tabs As ESBasic.ESRtTables = Nothing
+    Shared Function GetTabs_new_(ByVal rtId As String, Optional ByVal tId As Int32 = 0) As ESRtTables
+        Dim tabs As ESRtTables = Nothing
         ' The temporary tables are fetched for the logged-in user taken from the current
         ' connection state.
         If (Not g_oEMnew.GetBenchTmpTable(tabs, rtId, g_newConnState.loginInfo.userId, tId)) Then

@@ -98,7 +98,7 @@ Module PubSelectFunc
 
     Public Function DataFilter(ByVal rtId As String, ByRef filter As String,
          ByVal tp As CESEnum_DataTvType,
-         ByVal tabs) As Boolean
+         ByVal tabs As Object) As Boolean
         Dim dlg As New frmDat_DataFilter
         Return dlg.ShowAndReturn(rtId, tp, tabs, filter) = DialogResult.OK
     End Function

@@ -14,7 +14,6 @@ Imports CLESRULE
 Imports ESMbCore.MbCompile
 Partial Friend Class XlCaseBook
     Inherits XlBook
-    Private Const cstCFENHMETAFILE As Int32 = 14
 
     '' tmpProp
 

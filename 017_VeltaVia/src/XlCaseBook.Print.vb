@@ -5,15 +5,6 @@ Imports CLDBCommon
 Partial Class XlCaseBook
     Inherits XlBook
 
-    ''' <summary>
-    ''' Excel's xlPicture format code, passed to Copy so OLE controls are copied as a picture rather
-    ''' than as an object.
-    ''' </summary>
-    Private Const cstXLPICTURE As Int32 = -4147
-    ''' <summary>
-    ''' Windows clipboard format CF_ENHMETAFILE.
-    ''' </summary>
-    Private Const cstCFENHMETAFILE As Int32 = 14
 
     ''' <summary>
     ''' Writes the print-area group for each sheet's page setup into propRoot; iSh = -1 means every

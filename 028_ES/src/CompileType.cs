@@ -198,6 +198,7 @@ public enum CESEnum_CaxDocType : int {
     CaxTypeAcad = 1,
     CaxTypeProe = 2,
     CaxTypeSldWorks = 3,
+    kCaxTypeUnknown = CaxTypeUnknown,
 }
 public enum CESEnum_CaxOpType : int {
     none = 0,

@@ -21,6 +21,9 @@ namespace ESBasic.RuleConfigExp
         esDTypeBoolean,
         /// <summary>A person (user id): the expression catalogue lists the person's attributes under it.</summary>
         eDataType_ManID,
+        /// <summary>ModUIFunc.InputExp's names of a number and a logical value.</summary>
+        实到数 = esDTypeNum,
+        逻值 = esDTypeLogic,
     }
 
     /// <summary>
@@ -327,6 +330,8 @@ namespace ESBasic.RuleConfigExp
         esWebApiFill,
         esRuleProcParams,
         esExpInAttchFld,
+        /// <summary>ModUIFunc.InputExp's name of the default use (not limited to one).</summary>
+        基础过滤 = esExpUseForUnknow,
     }
 
     public enum Enum_esRuleOp
