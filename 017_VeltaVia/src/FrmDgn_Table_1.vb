@@ -10,7 +10,6 @@ Partial Friend Class frmDgn_Table_1
     ''' <summary>
     ''' FromOle reads this as BGR, so &amp;HFFFF00 has blue FF, green FF and red 00, which is cyan.
     ''' </summary>
-    Private Const cstBtnColor As Integer = &HFFFF00
 
     ''' <summary> 是否成功生成表格抽取表(不管是新建的，还是映射的) </summary>
     Public Shadows Function ShowAndReturn(rtId As String, rtName As String, cells As String, bSimple As Boolean,

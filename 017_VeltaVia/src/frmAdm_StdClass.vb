@@ -6,7 +6,7 @@ Public Class frmAdm_StdClass
     '所属节点名称、标准类别、类别名称、节点类别
     Private m_iSuperId As Integer
     Private m_sSuperName As String
-    Private m_iStdType As CommonControl.CESEnum_pathType
+    Private m_iStdType As CESEnum_pathType
     Private m_sOldName As String
     Private m_iOldSuperId As Integer
     Private m_sClassName As String

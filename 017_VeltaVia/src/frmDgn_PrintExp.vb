@@ -3,7 +3,7 @@ Option Compare Text
 Imports ESCore
 
 Friend Class frmDgn_PrintExp
-    Inherits BaseSelFld.BaseDialogForm
+    Inherits BaseDialogForm
 
     ''' <summary>
     ''' Slot indexes into the arrays shared by m_hMap and m_hMapRev.

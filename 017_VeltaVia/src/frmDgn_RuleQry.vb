@@ -7,7 +7,7 @@ Imports VB = Microsoft.VisualBasic
 Imports CLDBCommon
 Imports ChTW.My.Resources
 Partial Friend Class frmDgn_RuleQry
-    Inherits ESCore.BaseDialogForm
+    Inherits BaseDialogForm
     Private m_sRuleId As String ''规则ID，
     Private m_sRtId As String ''表分组ID
     Private m_bHasWF As Boolean ''是否有工作流

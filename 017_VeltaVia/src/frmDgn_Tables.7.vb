@@ -10,7 +10,7 @@ Partial Friend Class frmDgn_Tables
 #End Region
 
 #Region "Set..."
-	Private Sub SetForm_TabFld1Row(ByVal r As Integer, ByRef rf As ESDm.ESRtField)
+	Private Sub SetForm_TabFld1Row(ByVal r As Integer, ByRef rf As ESRtField)
 		'--------------------------------------------------
 		'	º¯Êý: Ë¢ÐÂ×Ö¶ÎÒ»ÐÐMyGrid
 		'--------------------------------------------------

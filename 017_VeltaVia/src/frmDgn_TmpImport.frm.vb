@@ -1,6 +1,6 @@
 Option Compare Text
 Partial Friend Class frmDgn_TmpImport
-	Inherits ESCORE3.BaseDialogForm
+	Inherits BaseDialogForm
 	
 	Private m_oXml As New System.Xml.XmlDocument
 	Private m_oRoot As System.Xml.XmlElement

@@ -1,5 +1,5 @@
 Partial Class frmDgn_TmpProp
-    Inherits ESCore.BaseDialogForm
+    Inherits BaseDialogForm
 
     Private WithEvents btnOK As System.Windows.Forms.Button
     Private WithEvents btnCancel As System.Windows.Forms.Button

@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Friend Class frmDgn_refInfo
-	Inherits ESCore3.BaseDialogForm
+	Inherits BaseDialogForm
 
 	Dim m_sObjIds As String
 	Dim m_bTab As Boolean

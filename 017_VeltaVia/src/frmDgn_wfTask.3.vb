@@ -5,7 +5,7 @@ Imports VB = Microsoft.VisualBasic
 Imports ESCore.StringExtension
 Imports ESCore
 Partial Friend Class frmDgn_wfTask
-	Inherits ESSysFrmDgn.BaseDialogForm
+	Inherits BaseDialogForm
 	
 	
 	''' <summary>

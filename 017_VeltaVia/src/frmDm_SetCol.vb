@@ -4,7 +4,7 @@ Imports ESDm
 Imports Ocx11
 
 Partial Public Class frmDm_SetCol
-    Inherits ESCore.BaseDialogForm
+    Inherits BaseDialogForm
 
     Private m_oUoDmsData As uo_DmsData
 

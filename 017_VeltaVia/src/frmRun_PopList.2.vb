@@ -29,7 +29,7 @@ Partial Friend Class frmRun_PopList
 
         Me.m_oListRepo.Connect(g_newConnState, "", "")
         If (Me.m_oList Is Nothing) Then
-            Me.m_oList = New ESDm.ESStdList
+            Me.m_oList = New ESStdList
             ' Replaces the object created just above; if the repository returns Nothing its error
             ' is raised and ErrHandle shows it.
             Me.m_oList = Me.m_oListRepo.GetOne(Me.m_sListName)

@@ -54,7 +54,7 @@ Public Class uo_DmsData
     ''' </summary>
     ''' <remarks></remarks>
     Private m_oDmColSettings As ESDm.DmColSettings = Nothing '数据列设置
-    Private m_hNewColIndex As Generic.Dictionary(Of ESDm.CESEnum_DOCCOLS_DM, Integer) = Nothing
+    Private m_hNewColIndex As Generic.Dictionary(Of CESEnum_DOCCOLS_DM, Integer) = Nothing
     Private m_iGridColNum As Integer
     Private m_uoSearch As New Ocx11.SearchBoxControl '搜索控件
     Private m_frmImagePreview As frmPub_ImagePreview = Nothing
@@ -496,19 +496,19 @@ Public Class uo_DmsData
         ' Column numbers start at 1: CheckStat 1, DOCID 2, CHECKOUTBY 3, FOLDERID 4, REPID 5,
         ' PATHID 6. Configured columns follow from 7 in setting order. A repeated DefaultIndex, or
         ' one equal to a fixed column, makes Add throw.
-        m_hNewColIndex = New Generic.Dictionary(Of ESDm.CESEnum_DOCCOLS_DM, Integer)
+        m_hNewColIndex = New Generic.Dictionary(Of CESEnum_DOCCOLS_DM, Integer)
         iIndex = 1
-        m_hNewColIndex.Add(ESDm.CESEnum_DOCCOLS_DM.CheckStat, iIndex)
+        m_hNewColIndex.Add(CESEnum_DOCCOLS_DM.CheckStat, iIndex)
         iIndex += 1
-        m_hNewColIndex.Add(ESDm.CESEnum_DOCCOLS_DM.DOCID, iIndex)
+        m_hNewColIndex.Add(CESEnum_DOCCOLS_DM.DOCID, iIndex)
         iIndex += 1
-        m_hNewColIndex.Add(ESDm.CESEnum_DOCCOLS_DM.CHECKOUTBY, iIndex)
+        m_hNewColIndex.Add(CESEnum_DOCCOLS_DM.CHECKOUTBY, iIndex)
         iIndex += 1
-        m_hNewColIndex.Add(ESDm.CESEnum_DOCCOLS_DM.FOLDERID, iIndex)
+        m_hNewColIndex.Add(CESEnum_DOCCOLS_DM.FOLDERID, iIndex)
         iIndex += 1
-        m_hNewColIndex.Add(ESDm.CESEnum_DOCCOLS_DM.REPID, iIndex)
+        m_hNewColIndex.Add(CESEnum_DOCCOLS_DM.REPID, iIndex)
         iIndex += 1
-        m_hNewColIndex.Add(ESDm.CESEnum_DOCCOLS_DM.PATHID, iIndex)
+        m_hNewColIndex.Add(CESEnum_DOCCOLS_DM.PATHID, iIndex)
         iIndex += 1
 
         For Each oDmColSetting In m_oDmColSettings.List
@@ -522,7 +522,7 @@ Public Class uo_DmsData
     ''' <param name="defaultIndex"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetColIndex(ByVal defaultIndex As ESDm.CESEnum_DOCCOLS_DM) As Integer
+    Public Function GetColIndex(ByVal defaultIndex As CESEnum_DOCCOLS_DM) As Integer
         ' Before InitCol has run, the enum value itself is used as the column number. After that,
         ' asking for a column that is neither fixed nor configured throws KeyNotFoundException.
         If m_hNewColIndex Is Nothing Then
@@ -636,26 +636,26 @@ Public Class uo_DmsData
             ' DefaultIndex as an enum comparison would. Unknown columns get an empty string so the
             ' row keeps its width.
             Select Case UCase(CStr(CInt(oDmColSetting.DefaultIndex)))
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.DOCNAME))
                     iRow(i) = oDmDoc.docName
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.PATHNAME))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.PATHNAME))
                     iRow(i) = oDmDoc.pathName
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.FILENAME))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.FILENAME))
                     iRow(i) = oDmDoc.filenameUser
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.DOCTYPE))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.DOCTYPE))
                     iRow(i) = cstCaxDocType2(oDmDoc.caxDocType)
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.STATE))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.STATE))
                     iRow(i) = sOperate
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.DocVersion))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.DocVersion))
                     iRow(i) = oDmDoc.version
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.LASTOPERATE))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.LASTOPERATE))
                     iRow(i) = oDmDoc.lastOperateTime
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.LOCALPATHNAME))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.LOCALPATHNAME))
                     ' The local path is shown only when the state text equals the localised
                     ' "local" text, so it depends on GetDocState and the resource string matching.
                     iRow(i) = IIf(sOperate = ResourceControl.LoadResString(gcDocStatesText_Local), oDmDoc.localPath, "")
                     '显示检出人
-                Case CStr(CInt(ESDm.CESEnum_DOCCOLS_DM.DOCCHECKOUTNAME))
+                Case CStr(CInt(CESEnum_DOCCOLS_DM.DOCCHECKOUTNAME))
                     iRow(i) = oDmDoc.checkoutByName
                 Case Else
                     iRow(i) = ""
@@ -750,13 +750,13 @@ Public Class uo_DmsData
             End If
 
             Dim list As New List(Of String)("jpg|png|jpeg|gif".Split(CChar("|")))
-            Dim _ext As String = Path.GetExtension(UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.FILENAME)).ToLower())
+            Dim _ext As String = Path.GetExtension(UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.FILENAME)).ToLower())
             If Not list.Contains(_ext) Then
                 m_frmImagePreview.Hide()
                 Return
             End If
 
-            Dim _docId As Integer = CInt(UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)))
+            Dim _docId As Integer = CInt(UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)))
             Dim _localPath As String = String.Empty
             If Not g_oDmController.DocGetLocalPath(_docId, _localPath, CESEnum_CaxDocType.kCaxTypeUnknown) Then
                 m_frmImagePreview.Hide()
@@ -843,8 +843,8 @@ Public Class uo_DmsData
 
     Private Function GetCurrentDoc(Optional ByRef docId As Integer = 0, Optional ByRef docName As String = "") As Boolean
         With UoData.dataGrid
-            docId = CInt(.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)))
-            docName = .Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))
+            docId = CInt(.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID)))
+            docName = .Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))
         End With
         Return True
     End Function
@@ -901,13 +901,13 @@ Public Class uo_DmsData
                     ' Checked rows 5 and 9 give ",5,9", which becomes "5,9". An empty result means
                     ' nothing usable was selected, and callers treat that as no selection.
                     If UoData.dataGrid.Checked(r) _
-                    AndAlso UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.STATE)) <> ResourceControl.LoadResString(gcDocStatesText_ExternDisable) Then
-                        sIds &= "," & UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))
+                    AndAlso UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.STATE)) <> ResourceControl.LoadResString(gcDocStatesText_ExternDisable) Then
+                        sIds &= "," & UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID))
                     End If
                 Next
                 If sIds <> "" Then sIds = sIds.Substring(1) '去除第一个","
             Else
-                sIds = UoData.dataGrid.Text(UoData.dataGrid.CurrentRow.Index, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))
+                sIds = UoData.dataGrid.Text(UoData.dataGrid.CurrentRow.Index, GetColIndex(CESEnum_DOCCOLS_DM.DOCID))
             End If
         End With
 
@@ -921,14 +921,14 @@ Public Class uo_DmsData
         Dim sIds As String = "," & ids & ","
 
         For r As Integer = 0 To UoData.dataGrid.RowCount - 1
-            If sIds.Contains("," & UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)) & ",") Then
+            If sIds.Contains("," & UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)) & ",") Then
                 ' GetColIndex numbers columns from 1 (CheckStat = 1), while Rows(r).Cells is
                 ' zero-based, hence the -1. CheckStat lands in cell 0 and the state text in its
                 ' index minus one.
-                UoData.dataGrid.Rows(r).Cells(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.CheckStat) - 1).Value = imlIcon.Images("Doc")
+                UoData.dataGrid.Rows(r).Cells(GetColIndex(CESEnum_DOCCOLS_DM.CheckStat) - 1).Value = imlIcon.Images("Doc")
 
-                sIds = sIds.Replace("," & UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)) & ",", ",")
-                UoData.dataGrid.Rows(r).Cells(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.STATE) - 1).Value = ResourceControl.LoadResString(gcDocStatesText_Cancel, "远程")
+                sIds = sIds.Replace("," & UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)) & ",", ",")
+                UoData.dataGrid.Rows(r).Cells(GetColIndex(CESEnum_DOCCOLS_DM.STATE) - 1).Value = ResourceControl.LoadResString(gcDocStatesText_Cancel, "远程")
             End If
             If sIds = "," Then Exit For
         Next r
@@ -976,10 +976,10 @@ Public Class uo_DmsData
         Dim sIds As String = "," & ids & ","
 
         For r As Integer = 0 To UoData.dataGrid.RowCount - 1
-            If sIds.Contains("," & UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)) & ",") Then
-                UoData.dataGrid.Rows(r).Cells(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.CheckStat) - 1).Value = imlIcon.Images("DocOutBound")
-                UoData.dataGrid.Rows(r).Cells(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.STATE) - 1).Value = ResourceControl.LoadResString(gcDocStatesText_Loc, "检出")
-                sIds = sIds.Replace("," & UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)) & ",", ",")
+            If sIds.Contains("," & UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)) & ",") Then
+                UoData.dataGrid.Rows(r).Cells(GetColIndex(CESEnum_DOCCOLS_DM.CheckStat) - 1).Value = imlIcon.Images("DocOutBound")
+                UoData.dataGrid.Rows(r).Cells(GetColIndex(CESEnum_DOCCOLS_DM.STATE) - 1).Value = ResourceControl.LoadResString(gcDocStatesText_Loc, "检出")
+                sIds = sIds.Replace("," & UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)) & ",", ",")
             End If
 
             If sIds = "," Then Exit For
@@ -1038,32 +1038,32 @@ Public Class uo_DmsData
             Dim iCheckCnt As Integer
             If Not UoData.dataGrid.ChkMultiSelect Then
                 ' 删除一个
-                Dim rcs As cRepCases = os.GetRcForDoc(CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))))
+                Dim rcs As cRepCases = os.GetRcForDoc(CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))))
                 If rcs.Count > 0 Then
                     If ErrorControl.EchoMsg(ResourceControl.GetErrMsg(ResourceControl.LoadResString(gcRelaRepCase_DelDoc), _
-                    UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
+                    UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
                         Exit Sub
                     End If
                 End If
 
-                oDocs.GetAllBeLinked(CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))), False)
+                oDocs.GetAllBeLinked(CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))), False)
                 If oDocs.Count > 0 Then
                     If ErrorControl.EchoMsg(ResourceControl.GetErrMsg(ResourceControl.LoadResString(gcRelaDoc_DelDoc), _
-                      UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
+                      UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
                         Exit Sub
                     End If
                 End If
-                DelDoc(oDoc, CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))))
+                DelDoc(oDoc, CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))))
             Else
                 iCheckCnt = 0
                 ' 删除多个
                 For r As Integer = 0 To UoData.dataGrid.Rows.Count - 1
                     If UoData.dataGrid.Checked(r) Then
                         iCheckCnt += 1
-                        Dim rcs As cRepCases = os.GetRcForDoc(CInt(UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))))
+                        Dim rcs As cRepCases = os.GetRcForDoc(CInt(UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID))))
                         If rcs.Count > 0 Then
                             If ErrorControl.EchoMsg(ResourceControl.GetErrMsg(ResourceControl.LoadResString(gcRelaRepCase_DelDoc), _
-                             UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
+                             UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
                                 ' In multi-row mode, answering No skips only that document. In
                                 ' single mode it cancels the delete.
                                 Continue For
@@ -1071,15 +1071,15 @@ Public Class uo_DmsData
                         End If
 
                         '删除关联性检查
-                        oDocs.GetAllBeLinked(CInt(UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))), False)
+                        oDocs.GetAllBeLinked(CInt(UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID))), False)
                         If oDocs.Count > 0 Then
                             If ErrorControl.EchoMsg(ResourceControl.GetErrMsg(ResourceControl.LoadResString(gcRelaDoc_DelDoc), _
-                             UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
+                             UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))), mbtn).Equals(DialogResult.No) Then
                                 Continue For
                             End If
                         End If
 
-                        If Not DelDoc(oDoc, CInt(UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)))) Then
+                        If Not DelDoc(oDoc, CInt(UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)))) Then
                             flag = False
                             Exit For
                         End If
@@ -1117,17 +1117,17 @@ Public Class uo_DmsData
     End Function
 
     Private Sub tspButDocRecords_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tspButDocRecords.Click
-        ShowDmLogs(CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))), _
-        UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME)), ESDm.CESENUM_DMLOG_OBJTYPE.Doc)
+        ShowDmLogs(CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))), _
+        UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME)), CESENUM_DMLOG_OBJTYPE.Doc)
     End Sub
 
     Private Sub tspMenuItemRecords_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles tspMenuItemRecords.Click
-        ShowDmLogs(CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))), _
-        UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME)), ESDm.CESENUM_DMLOG_OBJTYPE.Doc)
+        ShowDmLogs(CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))), _
+        UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME)), CESENUM_DMLOG_OBJTYPE.Doc)
     End Sub
 
 
-    Private Sub ShowDmLogs(ByVal objectId As Integer, ByVal objectName As String, ByVal objectType As ESDm.CESENUM_DMLOG_OBJTYPE)
+    Private Sub ShowDmLogs(ByVal objectId As Integer, ByVal objectName As String, ByVal objectType As CESENUM_DMLOG_OBJTYPE)
         Dim f As New frmDm_showDmLogs
         ' When no document node is selected in the tree (DMID = 0), Doc and FolderR are passed as
         ' the node and folder types.
@@ -1154,8 +1154,8 @@ Public Class uo_DmsData
         Dim f As New frmDm_RelationDoc
         Dim docId As String
         Dim docName As String
-        docId = UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))
-        docName = UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))
+        docId = UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))
+        docName = UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))
         f.ShowAndReturn(DMRefTypes.Doc_Doc, docId, docName, m_state.DMType, m_state.FolderType, True)
     End Sub
 
@@ -1171,7 +1171,7 @@ Public Class uo_DmsData
         Dim frm As frmDm_DocRelaRepCase
         Try
             frm = New frmDm_DocRelaRepCase
-            If frm.ShowAndReturn(CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))), UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))) = System.Windows.Forms.DialogResult.OK Then
+            If frm.ShowAndReturn(CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))), UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))) = System.Windows.Forms.DialogResult.OK Then
             End If
         Catch ex As System.Exception
             ErrorControl.EchoError(-1, ex.Message, ex.Source)
@@ -1196,14 +1196,14 @@ Public Class uo_DmsData
         Dim docId As Integer
         Dim docName As String
         Dim filenameUser As String
-        docId = CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)))
-        docName = UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME))
-        filenameUser = UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.FILENAME))
+        docId = CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID)))
+        docName = UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME))
+        filenameUser = UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.FILENAME))
 
         Dim frm As New frmDm_DmDocReName
         If frm.ShowAndReturn(docId, docName, filenameUser) = System.Windows.Forms.DialogResult.OK Then
-            UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCNAME)) = docName
-            UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.FILENAME)) = filenameUser
+            UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCNAME)) = docName
+            UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.FILENAME)) = filenameUser
         End If
 
     End Sub
@@ -1253,8 +1253,8 @@ Public Class uo_DmsData
         End If
         Try
             frm = New frmDm_SelDmFolder
-            iSelDmId = CInt(IIf(m_state.DMID <> 0, m_state.DMID, UoData.dataGrid.Text(UoData.dataGrid.CurrentRowIndex, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.REPID) + 1)))
-            iSelFolderId = CInt(IIf(m_state.FOLDERID <> 0, m_state.FOLDERID, UoData.dataGrid.Text(UoData.dataGrid.CurrentRowIndex, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.FOLDERID) + 1)))
+            iSelDmId = CInt(IIf(m_state.DMID <> 0, m_state.DMID, UoData.dataGrid.Text(UoData.dataGrid.CurrentRowIndex, GetColIndex(CESEnum_DOCCOLS_DM.REPID) + 1)))
+            iSelFolderId = CInt(IIf(m_state.FOLDERID <> 0, m_state.FOLDERID, UoData.dataGrid.Text(UoData.dataGrid.CurrentRowIndex, GetColIndex(CESEnum_DOCCOLS_DM.FOLDERID) + 1)))
             ' 如果选中文件夹，则传文档cabid，目录folderId
             iSeldeFolderId = iSelFolderId
             ' A move happens only when the dialog returns OK and the chosen folder differs from
@@ -1264,8 +1264,8 @@ Public Class uo_DmsData
                 If UoData.dataGrid.ChkMultiSelect Then
                     For r As Integer = 0 To UoData.dataGrid.Rows.Count - 1
                         If UoData.dataGrid.Checked(r) Then
-                            If Not imlIcon.Images("ChkOutDoc").Equals(UoData.dataGrid.Rows(r).Cells(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.CheckStat) - 1).Value) Then
-                                oDoc.docId = CInt(UoData.dataGrid.Text(r, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)))
+                            If Not imlIcon.Images("ChkOutDoc").Equals(UoData.dataGrid.Rows(r).Cells(GetColIndex(CESEnum_DOCCOLS_DM.CheckStat) - 1).Value) Then
+                                oDoc.docId = CInt(UoData.dataGrid.Text(r, GetColIndex(CESEnum_DOCCOLS_DM.DOCID)))
                                 ' One failed move is reported and the rest continue; the list is
                                 ' refreshed once at the end.
                                 If Not oDoc.ChangeFolder(iSeldeFolderId) Then
@@ -1275,7 +1275,7 @@ Public Class uo_DmsData
                         End If
                     Next
                 Else
-                    oDoc.docId = CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID)))
+                    oDoc.docId = CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID)))
                     If Not oDoc.ChangeFolder(iSeldeFolderId) Then
                         ErrorControl.EchoError(oDoc)
                     End If
@@ -1300,7 +1300,7 @@ Public Class uo_DmsData
     Private Sub ShowDependStru()
         Dim frm As New frmDm_DependStru
         Dim iRet As Integer
-        iRet = frm.ShowAndReturn(CInt(UoData.dataGrid.Text(GetColIndex(ESDm.CESEnum_DOCCOLS_DM.DOCID))))
+        iRet = frm.ShowAndReturn(CInt(UoData.dataGrid.Text(GetColIndex(CESEnum_DOCCOLS_DM.DOCID))))
         If iRet = DialogResult.OK Then
             '显示依赖关系
             ErrorControl.EchoMsg(ResourceControl.LoadResString(gcDocDependStru))
@@ -1320,7 +1320,7 @@ Public Class uo_DmsData
 
         Dim oDmFolder As New ESDm.DmFolder(g_newConnState)
         If m_state.FOLDERID = 0 Then
-            oDmFolder.GetUseAuth(folderUseAuth, g_newConnState.loginInfo.userId, CInt(UoData.dataGrid.Text(UoData.dataGrid.CurrentRowIndex, GetColIndex(ESDm.CESEnum_DOCCOLS_DM.FOLDERID) + 1)))
+            oDmFolder.GetUseAuth(folderUseAuth, g_newConnState.loginInfo.userId, CInt(UoData.dataGrid.Text(UoData.dataGrid.CurrentRowIndex, GetColIndex(CESEnum_DOCCOLS_DM.FOLDERID) + 1)))
         Else
             oDmFolder.GetUseAuth(folderUseAuth, g_newConnState.loginInfo.userId, m_state.FOLDERID)
         End If

@@ -336,6 +336,7 @@ namespace CLDBCommon
     public enum CESEnum_StdType
     {
         unknown = 0,
+        None = unknown,
         stdSysvar = 1,
         stdAutoId = 2,
         stdDropdown = 3,
@@ -425,6 +426,11 @@ namespace CLDBCommon
         objMbMenu = 9,
         BIDashBoard = objDashBoard,
         esCustomReport = objQry,
+        /// <summary>The rule dialogs' objects: a template's data table, a multi-row change, a drawing file, a setting.</summary>
+        EES_DataTable = objRt,
+        EES_MultiModify = 10,
+        eCaxFile = 11,
+        eConfig = 12,
     }
 
     public enum CESEnum_CustomErrStart

@@ -7,7 +7,10 @@ namespace ESBasic.RuleConfigExp
     public enum Enum_ExpDataType
     {
         esDTypeNone,
-        esDTypeNum,
+        None = esDTypeNone,
+        /// <summary>No type required (the expression dialog's default).</summary>
+        Any = esDTypeNone,
+        esDTypeNum = 1,
         esDTypeString,
         esDTypeDate,
         esDTypeLogic,
@@ -307,7 +310,9 @@ namespace ESBasic.RuleConfigExp
     public enum Enum_esExpUseFor
     {
         esExpUseForUnknow,
-        esLockExp,
+        /// <summary>Not limited to one use (the expression dialog's default).</summary>
+        All = esExpUseForUnknow,
+        esLockExp = 1,
         esNoticeWhere,
         esRuleWhere,
         esRuleFill,
