@@ -41,7 +41,7 @@ Public Class frmDgn_SelectStdClass
         Dim bNoHide As Boolean
         Dim i As Integer
         Dim stdClass As New ESStdClass
-        stdClass = ESSel.CESInterface_Sel.SimpleQry.GetAllStdClass(m_iStdType)
+        stdClass = SimpleQry.GetAllStdClass(m_iStdType)
 
         Dim oNodeColor As System.Drawing.Color
         For i = 0 To stdClass.Count - 1

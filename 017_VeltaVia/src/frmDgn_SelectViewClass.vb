@@ -109,7 +109,7 @@ Public Class frmDgn_SelectViewClass
             End If
 
         Catch ex As Exception
-            EchoError(, ex.Message, Me.Text)
+            EchoError(-1, ex.Message, Me.Text)
         End Try
     End Sub
 

@@ -358,6 +358,8 @@ namespace CLDBCommon
         stdOCR = 11, //OCR
         stdFormControl = 12, //自定义表单
         Barcode = std2dBarcode,
+        t2dBarcode = std2dBarcode,
+        tInfoCollectionItem = stdInfoCollection,
         CodeNameStd = stdDropdown,
         Cs_StdFromField = stdDynamic,
         Cs_StdFromList = stdList,
