@@ -336,6 +336,7 @@ namespace CLDBCommon
     public enum CESEnum_StdType
     {
         unknown = 0,
+        None = unknown,
         stdSysvar = 1,
         stdAutoId = 2,
         stdDropdown = 3,
@@ -357,6 +358,8 @@ namespace CLDBCommon
         stdOCR = 11, //OCR
         stdFormControl = 12, //自定义表单
         Barcode = std2dBarcode,
+        t2dBarcode = std2dBarcode,
+        tInfoCollectionItem = stdInfoCollection,
         CodeNameStd = stdDropdown,
         Cs_StdFromField = stdDynamic,
         Cs_StdFromList = stdList,
@@ -425,6 +428,11 @@ namespace CLDBCommon
         objMbMenu = 9,
         BIDashBoard = objDashBoard,
         esCustomReport = objQry,
+        /// <summary>The rule dialogs' objects: a template's data table, a multi-row change, a drawing file, a setting.</summary>
+        EES_DataTable = objRt,
+        EES_MultiModify = 10,
+        eCaxFile = 11,
+        eConfig = 12,
     }
 
     public enum CESEnum_CustomErrStart
