@@ -141,3 +141,30 @@ End Enum
 
 ''' <summary>The facade's event when the host's Excel closes (CveltaVia.onCloseExcel).</summary>
 Public Delegate Sub onCloseExcelEventHandler()
+
+''' <summary>Separators and ids of ModUIFunc and the data helpers that nothing declares.</summary>
+Public Module UIConst
+    ''' <summary>A rule's task ids and task names are comma-joined lists, as the core stores them (TIds, TNames).</summary>
+    Public Const g_strCharSeparate As String = ","
+    Public Const g_strCharSeparateDispRaw As String = ","
+    ''' <summary>Separates the captions of a menu (ModUIFunc.AdjustMenu).</summary>
+    Public Const MenuItemSeq As String = "|"
+    Public Const msg_Close As String = "msg_Close"
+    Public Const ExpEditBox_TMS_MN_CODE As String = "ExpEditBox_TMS_MN_CODE"
+    ''' <summary>The label of the timing line ShowData.SetDataSource writes.</summary>
+    Public Const ESPASS As String = "ESPASS"
+
+    ''' <summary>A prompt's text by its id.</summary>
+    Public Function Gen_PromptText(id As String) As String
+        Return ResourceControl.LoadResString(id)
+    End Function
+End Module
+
+''' <summary>
+''' The parts of a data tree's node keys (DataKey): a key is "type_id" nodes joined by spk, and a year's month
+''' follows the year after sFwl ("2004-2").
+''' </summary>
+Friend NotInheritable Class NodeKey
+    Friend Const spk As String = "-"
+    Friend Const sFwl As String = "-"
+End Class

@@ -226,6 +226,16 @@ namespace ESBasic.RuleConfigExp
         /// This jumps to 30, so 23 to 29 name no member.
         /// </summary>
         eLockExp = 30,
+        /// <summary>The rule types under the names VeltaVia's rule dialogs, case book and facade use.</summary>
+        qry = eRuleQry,
+        upd = eRuleUpd, esRuleUpdate = eRuleUpd,
+        newcase = eRuleNewCase, esRuleType_NewCase = eRuleNewCase, T_RULE_NEWCASE = eRuleNewCase,
+        ins = eRuleInsDetail, insdetail = eRuleInsDetail, g_iRtInsDet = eRuleInsDetail,
+        delDetail = eRuleDelDetail, g_iRtDelDet = eRuleDelDetail,
+        ntySms = eRuleSms,
+        ntyEmail = eRuleMail,
+        delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
+        newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
     }
 
     public enum Enum_ScenarioLayout
