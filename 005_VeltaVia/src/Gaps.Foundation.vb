@@ -168,3 +168,9 @@ Friend NotInheritable Class NodeKey
     Friend Const spk As String = "-"
     Friend Const sFwl As String = "-"
 End Class
+
+''' <summary>The kinds of a template's print properties (ESSheetProp.PropType): a sheet's page setup is 1, as the core
+''' stores it.</summary>
+Public Enum CESEnum_PropType
+    PrtSheet = 1
+End Enum

@@ -294,7 +294,9 @@ namespace CommonLib
         transTask,      // 转移任务
         JointTask,      // 会签任务
         InTask,         // 内嵌任务
-        TermTask = 6      // 6 流转到终止节点的任务
+        TermTask = 6,     // 6 流转到终止节点的任务
+        /// <summary>ModMain_new's name of the joint task.</summary>
+        joint = JointTask,
     }
 
     // 业务记录状态
