@@ -529,7 +529,7 @@ ErrHand:
 
     End Sub
 
-    Private Sub frmDgn_Table_1_Load(eventSender As Object, eventArgs As EventArgs)
+    Private Sub frmDgn_Table_1_Load(eventSender As Object, eventArgs As EventArgs) Handles MyBase.Load
         On Error GoTo Errhand
 
         picHeadMark.BorderStyle = System.Windows.Forms.BorderStyle.None
@@ -578,4 +578,36 @@ Errhand:
         Call EchoError(Err.Number, Err.Description, Me.Text, True, 0)
     End Sub
 
+    ''' <summary>btnUp and btnDown move the current new field one place up or down, and the field order with it; the
+    ''' saved fields (the first m_iOldFldsCount rows) keep their places.</summary>
+    Private Sub btnUp_Click(sender As Object, e As EventArgs) Handles btnUp.Click
+        MoveCurrentRow(-1)
+    End Sub
+
+    Private Sub btnDown_Click(sender As Object, e As EventArgs) Handles btnDown.Click
+        MoveCurrentRow(1)
+    End Sub
+
+    Private Sub MoveCurrentRow(ByVal offset As Integer)
+        Dim iRow As Integer = grd.CurrentRowIndex
+        Dim iTo As Integer = iRow + offset
+        If iRow < m_iOldFldsCount OrElse iTo < m_iOldFldsCount OrElse iTo >= grd.RowCount Then Exit Sub
+        grd.EndEdit()
+        Dim row As DataGridViewRow = grd.Rows(iRow)
+        grd.Rows.RemoveAt(iRow)
+        grd.Rows.Insert(iTo, row)
+        grd.SelectedRow(iTo)
+    End Sub
+
+    ''' <summary>A field ticked or cleared, one by one (its check cell) or all at once (the header's check box): the data
+    ''' type can be set while some field is ticked.</summary>
+    Private Sub grd_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles grd.CellContentClick
+        If e.ColumnIndex <> 0 Then Exit Sub
+        grd.EndEdit()
+        cmdSetDataType.Enabled = grd.CheckedRowsCount > 0
+    End Sub
+
+    Private Sub grd_CheckBoxHeaderClicked(sender As Object, args As DataGridViewCheckBoxHeaderEventArgs) Handles grd.CheckBoxHeaderClicked
+        cmdSetDataType.Enabled = grd.CheckedRowsCount > 0
+    End Sub
 End Class
