@@ -24,6 +24,9 @@ namespace ESBasic.RuleConfigExp
         esDTypeBoolean,
         /// <summary>A person (user id): the expression catalogue lists the person's attributes under it.</summary>
         eDataType_ManID,
+        /// <summary>ModUIFunc.InputExp's names of a number and a logical value.</summary>
+        实到数 = esDTypeNum,
+        逻值 = esDTypeLogic,
     }
 
     /// <summary>
@@ -332,6 +335,8 @@ namespace ESBasic.RuleConfigExp
         esWebApiFill,
         esRuleProcParams,
         esExpInAttchFld,
+        /// <summary>ModUIFunc.InputExp's name of the default use (not limited to one).</summary>
+        基础过滤 = esExpUseForUnknow,
     }
 
     public enum Enum_esRuleOp
