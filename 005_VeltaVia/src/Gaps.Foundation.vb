@@ -174,3 +174,14 @@ End Class
 Public Enum CESEnum_PropType
     PrtSheet = 1
 End Enum
+
+''' <summary>The template checks of ModMain_CBase on the template's local copy (LocalDB's ES_v_Rtfs, ES_v_Rtts).</summary>
+Public Module TmpCheckSql
+    ''' <summary>The fields of the template's (?) other tables whose cells overlap a field of table ? on its sheet: the
+    ''' table (cRtId), the field (cName) and its rows and columns (cRfRt, cCfCt).</summary>
+    Public Const g_SQL_ValidFldsRng As String =
+        "select t.DtName as cRtId, f.FldName as cName, f.Rf || '-' || f.Rt as cRfRt, f.Cf || '-' || f.Ct as cCfCt " &
+        "from ES_v_Rtfs f join ES_v_Rtts t on t.RtId = f.RtId and t.RttId = f.RttId " &
+        "where exists (select 1 from ES_v_Rtfs m where m.RtId = ? and m.RttId = ? and m.RtId = f.RtId " &
+        "and m.SheetId = f.SheetId and m.RttId <> f.RttId and f.Rf <= m.Rt and m.Rf <= f.Rt and f.Cf <= m.Ct and m.Cf <= f.Ct)"
+End Module

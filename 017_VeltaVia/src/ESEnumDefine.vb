@@ -47,6 +47,13 @@ Public Enum CESEnum_TabStyle
     ''' <summary>frmDgn_FldProp's name of style 2 ("2集成表").</summary>
     ChildTable = byRow
 
+    ''' <summary>ModMain_CBase's names: a table of row and column heads with values (cross), fields side by side
+    ''' extending down (byRow) or stacked extending right (byCol), and a single-record table (simple).</summary>
+    seriesType = cross
+    iTypeTableDiagnose = byRow
+    iTypeTableRemedy = byCol
+    predefinedType = simple
+
 End Enum
 
 ''' <summary>
