@@ -12,3 +12,31 @@ Friend Module DialogConst
     Friend Const gc_sLanguageBadName As String = "gc_sLanguageBadName"
     Friend Const FILE_DGNSYSVAR As String = "FILE_DGNSYSVAR"
 End Module
+
+''' <summary>The ids of the page-setup dialog's column titles and of its list of print variables (frmDgn_PrintProp).</summary>
+Friend NotInheritable Class regtasResStringConst
+    Public Const RES_STR_DbAlias As String = "RES_STR_DbAlias"
+    Public Const RES_STR_CHNDBNAME As String = "RES_STR_CHNDBNAME"
+    Public Const RES_STR_ExpType As String = "RES_STR_ExpType"
+    Public Const RES_STR_CHNEXPRESSION As String = "RES_STR_CHNEXPRESSION"
+    Public Const RES_CboItem_Desc As String = "RES_CboItem_Desc"
+End Class
+
+Namespace Global.ESDm
+    ''' <summary>A watermark's kind, as the core's WaterMarking.Type draws it (frmDgn_WaterMarkingSetting).</summary>
+    Public Enum WaterMarkingType
+        Word = 0
+        Picture = 1
+    End Enum
+
+    ''' <summary>Where the core's WaterMarking puts the mark (its Position); LRightTop is the bottom-left corner.</summary>
+    Public Enum WaterMarkingPosition
+        Center = 0
+        LeftTop = 1
+        Top = 2
+        TopRight = 3
+        LRightTop = 4
+        Bottom = 5
+        RightBottom = 6
+    End Enum
+End Namespace

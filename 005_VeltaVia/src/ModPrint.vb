@@ -44,7 +44,57 @@ Enum esPropName
     eRefreshHeight = 26
     eFitToPagesWide = 27
     eFitToPagesTall = 28
+    ' The page-setup dialog's names for the same properties (frmDgn_PrintProp).
+    pageOrien = eOrientation
+    ePageMargin = eMargin
+    ignoreColor = eIgnoreColor
+    ewebHeader = eWebPageHeader
+    eweFooter = eWebPageFooter
+    ePaperUnit = ePaperSizeUnit
+    ePrintRowHeight = eRefreshHeight
+    ePrintZoom = eZoom
 End Enum
+''' <summary>The separator of the four margins ("10|20|10|20", as ESBasePrint reads them).</summary>
+Class esDelimiter
+    Public Const gc_SEPARATOR As String = "|"
+End Class
+''' <summary>The separators of the ids and of the names of the fields that a print property lists.</summary>
+Public Const g_Delimiter_IdSeparator As String = ","
+Public Const g_Delimiter_ValueSeparator As String = ","
+''' <summary>The XPath of a sheet's print properties under the template's print root, before and after the sheet number.</summary>
+Public Const gCstNdTmp_Print_Prop_Saxage As String = "RPT_DEF/RPT_NORMAL/SHEET[@ID='"
+Public Const gCstNdTmp_Print_Prop_Tail As String = "']"
+
+''' <summary>Sets the print property pName of a sheet's node (a PROPERTY child: type, value, second value, display
+''' value); an empty value removes it, as PopulateRTPrintProp does.</summary>
+Public Sub SetNode(ByVal sheetNode As XmlElement, ByVal propType As Integer, ByVal pName As String, ByVal value As String, ByVal value2 As String, ByVal displayValue As String)
+    Dim propNode As XmlElement = sheetNode.SelectSingleNode("PROPERTY[@PN='" & pName & "']")
+    If value = "" Then
+        If propNode IsNot Nothing Then sheetNode.RemoveChild(propNode)
+        Exit Sub
+    End If
+    If propNode Is Nothing Then propNode = sheetNode.AppendChild(sheetNode.OwnerDocument.CreateElement("PROPERTY"))
+    propNode.SetAttribute("PT", propType)
+    propNode.SetAttribute("PN", pName)
+    propNode.SetAttribute("PV", value)
+    propNode.SetAttribute("PV2", value2)
+    propNode.SetAttribute("DV", displayValue)
+End Sub
+
+''' <summary>The print properties' node of sheet sheetNo under root (gCstNdTmp_Print_Prop_*), made where it is missing.</summary>
+Public Function Print_getSheetNode(ByVal root As XmlElement, ByVal sheetNo As String) As XmlElement
+    Dim sheetNode As XmlElement = root.SelectSingleNode(gCstNdTmp_Print_Prop_Saxage & sheetNo & gCstNdTmp_Print_Prop_Tail)
+    If sheetNode IsNot Nothing Then Return sheetNode
+    Dim parent As XmlElement = root
+    For Each name As String In {"RPT_DEF", "RPT_NORMAL"}
+        Dim child As XmlElement = parent.SelectSingleNode(name)
+        If child Is Nothing Then child = parent.AppendChild(root.OwnerDocument.CreateElement(name))
+        parent = child
+    Next
+    sheetNode = parent.AppendChild(root.OwnerDocument.CreateElement("SHEET"))
+    sheetNode.SetAttribute("ID", sheetNo)
+    Return sheetNode
+End Function
 Enum esMargin
     MarginL = 0
     MarginT = 1

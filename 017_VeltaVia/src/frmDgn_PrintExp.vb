@@ -81,7 +81,7 @@ Friend Class frmDgn_PrintExp
                 Else
                     aPos = InStr(aVarNameN, ".")
                     If aPos > 1 Then
-                        aSub = Left(aVarNameN, aPos - 1)
+                        aSub = Strings.Left(aVarNameN, aPos - 1)
                         If m_hMapRev.ContainsKey(aSub) AndAlso
                             m_hMapRev(aSub)(cstVarName) = "Mdr_Field" Then
                             'key is id
@@ -135,7 +135,7 @@ Friend Class frmDgn_PrintExp
                 Else
                     aPos = InStr(aVarNameA, ".")
                     If aPos > 1 Then
-                        aSub = Left(aVarNameA, aPos - 1)
+                        aSub = Strings.Left(aVarNameA, aPos - 1)
                         ' Option Compare Text makes this "=" case-insensitive, but the Dictionary
                         ' lookups stay case-sensitive.
                         If aSub = "Mdr_Field" Then

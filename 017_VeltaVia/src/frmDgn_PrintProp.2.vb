@@ -249,7 +249,7 @@ Err_Handle:
         EchoError(Err.Number, Err.Description, Me.Text, True, 0)
 
 	End Sub
-    Private Sub FrmDgn_PrintProp_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub FrmDgn_PrintProp_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error GoTo ErrHandle
         ' Cleared before any dialog use so a new session starts with the paper unchanged.
         m_bPaperChanged = False
@@ -318,4 +318,112 @@ ErrHandle:
 		' After any load failure, OK is disabled so a partly loaded form cannot be confirmed.
 		cmdOk.Enabled = False
 	End Sub
+
+    ''' <summary>The cell selector for the header, the footer or a print variable: the address the user picks there
+    ''' goes where m_iCmdClick says (CellSelected).</summary>
+    Private Sub OpenCellSelector(ByVal address As String)
+        CesControl.OpenCellSelector(address)
+        CellSelected(address)
+    End Sub
+
+    ''' <summary>The bulb beside a print variable's name picks its cell.</summary>
+    Private Sub PictureBulb_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PictureBulb.Click
+        m_iCmdClick = -1
+        OpenCellSelector(GridVars.Text(GridVars.CurrentRowIndex, 1))
+    End Sub
+
+    ''' <summary>The bulb shows only while a variable's name is edited.</summary>
+    Private Sub GridVars_CellEnter(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles GridVars.CellEnter
+        PictureBulb.Visible = GridVars.RealColumnIndex(e.ColumnIndex) = 1
+    End Sub
+
+    ''' <summary>A variable given a name or value leaves an empty row below it for the next one.</summary>
+    Private Sub GridVars_CellEndEdit(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles GridVars.CellEndEdit
+        If Not IsThereEmptyRow() Then AddEmptyRow()
+    End Sub
+
+    Private Sub txtHeader_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtHeader.TextChanged
+        CommandSetHeader.Enabled = Trim(txtHeader.Text) <> ""
+    End Sub
+
+    Private Sub txtFooter_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtFooter.TextChanged
+        CommandSetFooter.Enabled = txtFooter.Text <> ""
+    End Sub
+
+    ''' <summary>Only the sheet's own watermark has settings; the company's and none have none.</summary>
+    Private Sub optCustomWaterMarking_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optCustomWaterMarking.Click, optNoWaterMarking.Click, optSysWaterMarking.Click
+        btnWaterMarkingSetting.Enabled = optCustomWaterMarking.Checked
+    End Sub
+
+    Private Sub btnWaterMarkingSetting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWaterMarkingSetting.Click
+        Dim oWaterMarking As ESWaterMarking = If(m_oESWaterMarking, New ESWaterMarking With {.RtId = m_sRtId})
+        If New frmDgn_WaterMarkingSetting().ShowAndReturn(oWaterMarking) = DialogResult.OK Then m_oESWaterMarking = oWaterMarking
+    End Sub
+
+    ''' <summary>
+    ''' Writes the form back into the sheet's print properties under propRoot (gCstNdTmp_Print_Prop_*), as SetForm read
+    ''' them: orientation, margins in points, colours, paper, header and footer, the print variables, the overprint and
+    ''' not-printed fields, row heights and zoom; and the sheet's watermark choice with its own watermark.
+    ''' </summary>
+    Private Sub cmdOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOk.Click
+        On Error GoTo ErrHandle
+        Dim sheet As XmlElement = Print_getSheetNode(m_oPropRoot, m_sSheetNo)
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eOrientation), IIf(_optOrientation_2.Checked, "横向", "纵向"), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eMargin), Join({CentimetersToPoints(Val(txtMarginL.Text)), CentimetersToPoints(Val(txtMarginT.Text)),
+                CentimetersToPoints(Val(txtMarginR.Text)), CentimetersToPoints(Val(txtMarginB.Text))}, esDelimiter.gc_SEPARATOR), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eIgnoreColor), CStr(CInt(chkIgnoreColor.CheckState)), "", "")
+        SetPaperInfoToXml(sheet)
+        SetNode(sheet, 0, gaPrintPropName(esPropName.ePageHeader), txtHeader.Text, "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.ePageFooter), txtFooter.Text, "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eFooterFixed), CStr(CInt(chkFooterFixed.CheckState)), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eRptFooterFixed), CStr(CInt(chkRptFooterFixed.CheckState)), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eWebPageHeader), txtWebHeader.Text, "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eWebPageFooter), txtWebFooter.Text, "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eOverprint), CStr(CInt(chkOverprint.CheckState)), m_sFldIds, txtPrintFlds.Text)
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eNotPrint_rngType), IIf(cboNotPrintArea.SelectedIndex = 1, "0", ""), m_sFldsNotPrint, txtFldsNotPrint.Text)
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eRefreshHeight), CStr(CInt(chkRefreshHeight.CheckState)), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eZoom), IIf(optZoomType0.Checked, txtZoom.Text, "0"), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eFitToPagesWide), IIf(optZoomType1.Checked, txtFitToPagesWide.Text, ""), "", "")
+        SetNode(sheet, 0, gaPrintPropName(esPropName.eFitToPagesTall), IIf(optZoomType1.Checked, txtFitToPagesTall.Text, ""), "", "")
+
+        For Each old As XmlNode In sheet.SelectNodes("影响步长的列")
+            sheet.RemoveChild(old)
+        Next
+        Dim i As Integer
+        For i = 0 To GridVars.RowCount - 1
+            If GridVars.Text(i, 1) <> "" Then
+                Dim oViewCol As XmlElement = sheet.AppendChild(sheet.OwnerDocument.CreateElement("影响步长的列"))
+                oViewCol.SetAttribute("显示名属性", GridVars.Text(i, 1))
+                oViewCol.SetAttribute("表达式类型属性", GridVars.Text(i, 5))
+                oViewCol.SetAttribute("汉化表达式属性", GridVars.Text(i, 4))
+            End If
+        Next
+
+        Dim oWaterMarking As XmlElement = m_oPropRoot.SelectSingleNode("Sheet[@Text=""" & m_sSheetNo & """]/Watermarking")
+        If oWaterMarking Is Nothing Then
+            Dim oSheet As XmlElement = m_oPropRoot.SelectSingleNode("Sheet[@Text=""" & m_sSheetNo & """]")
+            If oSheet Is Nothing Then
+                oSheet = m_oPropRoot.AppendChild(m_oPropRoot.OwnerDocument.CreateElement("Sheet"))
+                oSheet.SetAttribute("Text", m_sSheetNo)
+            End If
+            oWaterMarking = oSheet.AppendChild(m_oPropRoot.OwnerDocument.CreateElement("Watermarking"))
+        End If
+        oWaterMarking.SetAttribute("WaterMarking", IIf(optCustomWaterMarking.Checked, ESWaterMarking.CONST_CUSTOM_WATER_MARKING,
+                IIf(optSysWaterMarking.Checked, ESWaterMarking.CONST_SYSCOMPANY_WATER_MARKING, ESWaterMarking.CONST_NO_WATER_MARKING)))
+        Dim oOwn As XmlNode = m_oPropRoot.SelectSingleNode("WaterMarking[@Sheet=""" & m_sSheetNo & """]")
+        If oOwn IsNot Nothing Then m_oPropRoot.RemoveChild(oOwn)
+        If optCustomWaterMarking.Checked AndAlso m_oESWaterMarking IsNot Nothing Then
+            Dim doc As New XmlDocument
+            doc.LoadXml(m_oESWaterMarking.ToXml())
+            Dim oNew As XmlElement = m_oPropRoot.OwnerDocument.ImportNode(doc.DocumentElement, True)
+            oNew.SetAttribute("Sheet", m_sSheetNo)
+            m_oPropRoot.AppendChild(oNew)
+        End If
+
+        DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.Close()
+        Exit Sub
+ErrHandle:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+    End Sub
 End Class

@@ -185,14 +185,14 @@ Partial Friend Class frmDgn_PrintProp
 	''' </summary>
 	Private Sub SetPaperInfoToXml(ByRef oRoot As System.Xml.XmlElement)
 
-		SetNode(oRoot, 0, gaPrintPropName(ESPrinter3.esPropName.ePaperNo), CStr(m_oThisPaperInfo.PaperNo), "", "")
+		SetNode(oRoot, 0, gaPrintPropName(esPropName.ePaperNo), CStr(m_oThisPaperInfo.PaperNo), "", "")
 
-		SetNode(oRoot, 0, gaPrintPropName(ESPrinter3.esPropName.ePaperName), m_oThisPaperInfo.paperName, "", "")
+		SetNode(oRoot, 0, gaPrintPropName(esPropName.ePaperName), m_oThisPaperInfo.paperName, "", "")
 
-		SetNode(oRoot, 0, gaPrintPropName(ESPrinter3.esPropName.ePaperUnit), CStr(CInt(m_oThisPaperInfo.PaperSizeUnit)), "", "")
+		SetNode(oRoot, 0, gaPrintPropName(esPropName.ePaperUnit), CStr(CInt(m_oThisPaperInfo.PaperSizeUnit)), "", "")
 
-		SetNode(oRoot, 0, gaPrintPropName(ESPrinter3.esPropName.ePaperHeight), CStr(m_oThisPaperInfo.PaperHeight), "", "")
-		SetNode(oRoot, 0, gaPrintPropName(ESPrinter3.esPropName.ePaperWidth), CStr(m_oThisPaperInfo.PaperWidth), "", "")
+		SetNode(oRoot, 0, gaPrintPropName(esPropName.ePaperHeight), CStr(m_oThisPaperInfo.PaperHeight), "", "")
+		SetNode(oRoot, 0, gaPrintPropName(esPropName.ePaperWidth), CStr(m_oThisPaperInfo.PaperWidth), "", "")
 
 	End Sub
 

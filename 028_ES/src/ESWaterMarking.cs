@@ -7,6 +7,11 @@ using System.Drawing.Imaging;
 
 public class ESWaterMarking : BOItem
 {
+    /// <summary>The watermark a sheet prints with (its print properties' Watermarking): none, its own, the company's.</summary>
+    public const string CONST_NO_WATER_MARKING = "0";
+    public const string CONST_CUSTOM_WATER_MARKING = "1";
+    public const string CONST_SYSCOMPANY_WATER_MARKING = "2";
+
     #region 属性
 
     public string RtId = "";//关联文档ID
