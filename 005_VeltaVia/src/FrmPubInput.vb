@@ -1,11 +1,14 @@
-''' <summary>Asks for one text (frmDgn_View's new table name): the caller's title and prompt, the text it proposes.</summary>
+''' <summary>Asks for one text (PubSelectFunc.InputText, frmDgn_View's new table name): the caller's prompt and title, the
+''' text it proposes; a text among the comma-separated existing ones is refused, a password is masked, and noCancel
+''' leaves OK the only way out.</summary>
 Public Class FrmPubInput
     Inherits BaseDialogForm
 
     Friend ReadOnly txtInput As New TextBox With {.Name = "txtInput", .Dock = DockStyle.Top}
     Private ReadOnly lblPrompt As New Label With {.Name = "lblPrompt", .Dock = DockStyle.Top, .AutoSize = False, .Height = 36}
-    Private ReadOnly cmdOk As New Button With {.Name = "cmdOk", .Text = "OK", .DialogResult = DialogResult.OK}
+    Private WithEvents cmdOk As New Button With {.Name = "cmdOk", .Text = "OK"}
     Private ReadOnly cmdCancel As New Button With {.Name = "cmdCancel", .Text = "Cancel", .DialogResult = DialogResult.Cancel}
+    Private m_sExists As String = ""
 
     Public Sub New()
         Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 34}
@@ -17,12 +20,25 @@ Public Class FrmPubInput
         StartPosition = FormStartPosition.CenterParent
     End Sub
 
-    ''' <summary>value is the entered text, trimmed, on OK only.</summary>
-    Public Overloads Function ShowAndReturn(ByVal title As String, ByVal prompt As String, ByRef value As String) As DialogResult
-        Text = title
+    ''' <summary>content is the entered text, trimmed, on OK only.</summary>
+    Public Overloads Function ShowAndReturn(ByVal prompt As String, ByVal title As String, ByRef content As String, Optional ByVal exists As String = "",
+                                            Optional ByVal isPwd As Boolean = False, Optional ByVal noCancel As Boolean = False) As DialogResult
         lblPrompt.Text = prompt
-        txtInput.Text = value
-        If ShowDialog() = DialogResult.OK Then value = txtInput.Text.Trim()
+        Text = title
+        txtInput.Text = content
+        txtInput.UseSystemPasswordChar = isPwd
+        cmdCancel.Visible = Not noCancel
+        ControlBox = Not noCancel
+        m_sExists = exists
+        If ShowDialog() = DialogResult.OK Then content = txtInput.Text.Trim()
         Return DialogResult
     End Function
+
+    Private Sub cmdOk_Click(sender As Object, e As EventArgs) Handles cmdOk.Click
+        If m_sExists.Split(","c).Contains(txtInput.Text.Trim(), StringComparer.OrdinalIgnoreCase) Then
+            EchoError(-1, txtInput.Text.Trim(), Text, True, 0)
+            Exit Sub
+        End If
+        DialogResult = DialogResult.OK
+    End Sub
 End Class

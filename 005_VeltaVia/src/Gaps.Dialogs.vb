@@ -40,3 +40,10 @@ Namespace Global.ESDm
         RightBottom = 6
     End Enum
 End Namespace
+
+''' <summary>The unit picker's separators (FrmPub_SelectDept): between the ids (or names …) of the units picked, and
+''' between its lists of ids, names, full names, codes and path ("ids" Chr(2) "names" …, as frmDgn_WfProp splits it).</summary>
+Friend Module SelectDeptConst
+    Friend Const SELECT_LIST_SPLIT_CHAR As String = ","
+    Friend ReadOnly NOD_IDENTIFIER_0 As String = Chr(2)
+End Module
