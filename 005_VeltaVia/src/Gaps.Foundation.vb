@@ -185,3 +185,43 @@ Public Module TmpCheckSql
         "where exists (select 1 from ES_v_Rtfs m where m.RtId = ? and m.RttId = ? and m.RtId = f.RtId " &
         "and m.SheetId = f.SheetId and m.RttId <> f.RttId and f.Rf <= m.Rt and m.Rf <= f.Rt and f.Cf <= m.Ct and m.Cf <= f.Ct)"
 End Module
+
+''' <summary>
+''' The display columns of userDisplayCols (the user's ShowField setting: DISPLAYCOL elements with a columnType
+''' attribute and COLUMN children): element and attribute names, column keys (upper case, as GetColName compares
+''' them) and list types, each its own name.
+''' </summary>
+Friend Module DisplayColConst
+    Friend Const DISPlAYCOL As String = "DISPLAYCOL"
+    Friend Const COLUMN As String = "COLUMN"
+    Friend Const COLUMN_TYPE As String = "columnType"
+    Friend Const COLUMN_NAME As String = "columnName"
+    Friend Const COLUMN_BARCODE As String = "COLUMN_BARCODE"
+    Friend Const COLUMN_BOOK_NAME As String = "COLUMN_BOOK_NAME"
+    Friend Const COLUMN_CALL_NO As String = "COLUMN_CALL_NO"
+    Friend Const COLUMN_DATE_BORROW As String = "COLUMN_DATE_BORROW"
+    Friend Const COLUMN_EMP_REG_DATE As String = "COLUMN_EMP_REG_DATE"
+    Friend Const COLUMN_EMP_REG_LIBRARY As String = "COLUMN_EMP_REG_LIBRARY"
+    Friend Const COLUMN_EMP_REG_LOGON_NAME As String = "COLUMN_EMP_REG_LOGON_NAME"
+    Friend Const COLUMN_EMP_REG_REASON As String = "COLUMN_EMP_REG_REASON"
+    Friend Const COLUMN_IN_DATE_TIME As String = "COLUMN_IN_DATE_TIME"
+    Friend Const COLUMN_IN_LIBRARY_NAME As String = "COLUMN_IN_LIBRARY_NAME"
+    Friend Const COLUMN_IN_LOGON_NAME As String = "COLUMN_IN_LOGON_NAME"
+    Friend Const COLUMN_IN_METHOD_NAME As String = "COLUMN_IN_METHOD_NAME"
+    Friend Const COLUMN_IN_READER_BARCODE As String = "COLUMN_IN_READER_BARCODE"
+    Friend Const COLUMN_IN_READER_NAME As String = "COLUMN_IN_READER_NAME"
+    Friend Const COLUMN_LIBRARY_BORROW_NAME As String = "COLUMN_LIBRARY_BORROW_NAME"
+    Friend Const COLUMN_LIBRARY_RETURN_NAME As String = "COLUMN_LIBRARY_RETURN_NAME"
+    Friend Const COLUMN_LOGON_NAME_BORROW As String = "COLUMN_LOGON_NAME_BORROW"
+    Friend Const COLUMN_LOGON_NAME_RETURN As String = "COLUMN_LOGON_NAME_RETURN"
+    Friend Const COLUMN_READER_BARCODE As String = "COLUMN_READER_BARCODE"
+    Friend Const COLUMN_READER_NAME As String = "COLUMN_READER_NAME"
+    Friend Const COLUMN_RETURN_DATE As String = "COLUMN_RETURN_DATE"
+    Friend Const COLUMN_TYPE_BOOK_VALUE As String = "COLUMN_TYPE_BOOK_VALUE"
+    Friend Const COLUMN_TYPE_BORROW_VALUE As String = "COLUMN_TYPE_BORROW_VALUE"
+    Friend Const COLUMN_TYPE_EMP_REG_VALUE As String = "COLUMN_TYPE_EMP_REG_VALUE"
+    Friend Const COLUMN_TYPE_IN_VALUE As String = "COLUMN_TYPE_IN_VALUE"
+    Friend Const COLUMN_TYPE_READER_VALUE As String = "COLUMN_TYPE_READER_VALUE"
+    Friend Const DEFAULT_COLS_BOOK As String = "DEFAULT_COLS_BOOK"
+    Friend Const DEFAULT_COLS_READER As String = "DEFAULT_COLS_READER"
+End Module

@@ -163,6 +163,22 @@ Public Class XlTable
             Return m_oCFlds(index)
         End Get
     End Property
+    ''' <summary>The case book's and the facade's names of Fld.</summary>
+    Public ReadOnly Property Item(ByVal index) As XlField
+        Get
+            Return Fld(index)
+        End Get
+    End Property
+    Public ReadOnly Property Field(ByVal index) As XlField
+        Get
+            Return Fld(index)
+        End Get
+    End Property
+    Public ReadOnly Property Fields(ByVal index) As XlField
+        Get
+            Return Fld(index)
+        End Get
+    End Property
     ''' <summary>交叉表</summary>
     Public Property IsCross() As Boolean
         Get
