@@ -7,7 +7,10 @@ namespace ESBasic.RuleConfigExp
     public enum Enum_ExpDataType
     {
         esDTypeNone,
-        esDTypeNum,
+        None = esDTypeNone,
+        /// <summary>No type required (the expression dialog's default).</summary>
+        Any = esDTypeNone,
+        esDTypeNum = 1,
         esDTypeString,
         esDTypeDate,
         esDTypeLogic,
@@ -21,6 +24,9 @@ namespace ESBasic.RuleConfigExp
         esDTypeBoolean,
         /// <summary>A person (user id): the expression catalogue lists the person's attributes under it.</summary>
         eDataType_ManID,
+        /// <summary>ModUIFunc.InputExp's names of a number and a logical value.</summary>
+        实到数 = esDTypeNum,
+        逻值 = esDTypeLogic,
     }
 
     /// <summary>
@@ -220,6 +226,16 @@ namespace ESBasic.RuleConfigExp
         /// This jumps to 30, so 23 to 29 name no member.
         /// </summary>
         eLockExp = 30,
+        /// <summary>The rule types under the names VeltaVia's rule dialogs, case book and facade use.</summary>
+        qry = eRuleQry,
+        upd = eRuleUpd, esRuleUpdate = eRuleUpd,
+        newcase = eRuleNewCase, esRuleType_NewCase = eRuleNewCase, T_RULE_NEWCASE = eRuleNewCase,
+        ins = eRuleInsDetail, insdetail = eRuleInsDetail, g_iRtInsDet = eRuleInsDetail,
+        delDetail = eRuleDelDetail, g_iRtDelDet = eRuleDelDetail,
+        ntySms = eRuleSms,
+        ntyEmail = eRuleMail,
+        delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
+        newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
     }
 
     public enum Enum_ScenarioLayout
@@ -307,7 +323,9 @@ namespace ESBasic.RuleConfigExp
     public enum Enum_esExpUseFor
     {
         esExpUseForUnknow,
-        esLockExp,
+        /// <summary>Not limited to one use (the expression dialog's default).</summary>
+        All = esExpUseForUnknow,
+        esLockExp = 1,
         esNoticeWhere,
         esRuleWhere,
         esRuleFill,
@@ -327,6 +345,8 @@ namespace ESBasic.RuleConfigExp
         esWebApiFill,
         esRuleProcParams,
         esExpInAttchFld,
+        /// <summary>ModUIFunc.InputExp's name of the default use (not limited to one).</summary>
+        基础过滤 = esExpUseForUnknow,
     }
 
     public enum Enum_esRuleOp
