@@ -317,7 +317,7 @@ ErrHandle:
     ''' Adds the parent before the child so the child can attach to it. Nodes already present are
     ''' skipped, so a node reached both directly and as a parent is added once.
     ''' </summary>
-    Private Sub BuildTreeNode(ByRef oTreeNode As ESCore.PubSelectFunc.CESType_TreeNode)
+    Private Sub BuildTreeNode(ByRef oTreeNode As PubSelectFunc.CESType_TreeNode)
         Dim oTmpNode As ESCore.PubSelectFunc.CESType_TreeNode
         Dim bFind As Boolean
         Dim j As Integer

@@ -3762,6 +3762,22 @@ create or replace view ES_v_ViewClass as
 select a.*, cast(null as varchar) as SuperFullName, cast(null as int) as Level
 from ES_ViewClass a
 ;
+-- ES_p_AdjustViewClassPath classId, splitChar: the Path (the ids from the top, each followed by splitChar) of the view
+-- class and of every class below it, from its parent's (ESViewClassRepo after a class is added or moved).
+create or replace function ES_p_AdjustViewClassPath(p_classId int, p_splitChar varchar) returns void as $$
+begin
+    with recursive t as (
+        select c.ClassId, coalesce(p.Path, p_splitChar) || c.ClassId || p_splitChar as Path
+        from ES_ViewClass c left join ES_ViewClass p on p.ClassId = c.SuperId
+        where c.ClassId = p_classId
+        union all
+        select c.ClassId, t.Path || c.ClassId || p_splitChar
+        from ES_ViewClass c join t on c.SuperId = t.ClassId
+    )
+    update ES_ViewClass c set Path = t.Path from t where c.ClassId = t.ClassId;
+end
+$$ language plpgsql
+;
 -- ES_v_View: the code names no source for Path, ClassFullName; NULL here.
 create or replace view ES_v_View as
 select a.*, cast(null as varchar) as Path, cast(null as varchar) as ClassFullName
