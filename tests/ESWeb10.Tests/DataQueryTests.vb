@@ -27,6 +27,10 @@ Public Class Site
         Using p = Process.Start("cp", "-a """ & Path.Combine(root, "011_ESWeb10", "src") & """ """ & Me.Root & """")
             p.WaitForExit()
         End Using
+        ' The in-process pages (Pages) run in an application domain of the copy, whose bin holds this assembly; its shadow
+        ' copies find the kernel32 stand-in beside ES.dll through a dllmap, as the start script's LD_LIBRARY_PATH does.
+        File.Copy(GetType(Site).Assembly.Location, Path.Combine(Me.Root, "bin", Path.GetFileName(GetType(Site).Assembly.Location)))
+        File.WriteAllText(Path.Combine(Me.Root, "bin", "ES.dll.config"), "<configuration><dllmap dll=""kernel32"" target=""" & Path.Combine(Me.Root, "bin", "libkernel32.so") & """ /></configuration>")
         Dim config As String = Path.Combine(Me.Root, "web.config")
         File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=""RequestMainURL"" value=""" & Referrer & """ />"))
         Run("")
@@ -53,6 +57,16 @@ Public Class Site
         Next
         Return form
     End Function
+
+    Private m_pages As PageHost
+
+    ''' <summary>The site's pages in-process, behind the login (see PageHost), started on first use.</summary>
+    Public ReadOnly Property Pages As PageHost
+        Get
+            If m_pages Is Nothing Then m_pages = PageHost.Start(Root)
+            Return m_pages
+        End Get
+    End Property
 
     Public Function Client() As HttpClient
         Return New HttpClient() With {.BaseAddress = New Uri(Url), .Timeout = TimeSpan.FromMinutes(3)}

@@ -1,28 +1,8 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="Doing.aspx.vb" Inherits="ESWeb10.ESWeb10.Appfunc_Doing"%>
-<%@ Register src="inc/pagebarinc.ascx" tagname="pagebarinc" tagprefix="uc2" %>
-<%@ Register src="inc/pagbuttoninc.ascx" tagname="pagbuttoninc" tagprefix="uc1" %>
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="Doing.aspx.vb" Inherits="ESWeb10.ESWeb10.Appfunc_Doing"%>
 
 <html>
 <head> 
 <title>WebWindow</title>
-<%If 1 = 0 Then%>
-<script language=vbscript src="../inc/ESWebUtil.js"></script>
-<script language=javascript src="../inc/prototype.js"></script>
-<script language=vbscript src="../inc/mainFunc.vbs"></script>
-<script language=javascript charset="gb2312" src="../inc/menu.js"></script>
-<script language=javascript charset="gb2312" src="../inc/ShowModule.js"></script>
-<script language=javascript src="../inc/toolbar.js"></script> 
-<script language=vbscript src="../inc/pubVbFun.vbs"></script>
-<script language=vbscript src="../inc/filterFunc.vbs"></script>
-<script language=vbscript src="../inc/appScript.vbs"></script>
-<script language=vbscript src="../inc/statusbar.vbs"></script>        
-<script language=vbscript src="../inc/defaultPgFun.vbs"></script>
-<script language=javascript src="../inc/FilterShowFields.js"></script>
-<script language=javascript src="../inc/VBtoJS.js"></script>
-<script language=vbscript src="../inc/ESMenu.vbs"></script>
-<script language=javascript charset="gb2312" src="../inc/xmlFunc.js"></script>
-<script language=vbscript src="../inc/xmlFunc.vbs"></script>
-<%End If%>
 <script language=javascript src="../inc/lib.js"></script> 
 <script language=javascript charset="gb2312" src="../inc/shellfuncs.js"></script>
 <link rel="stylesheet" type="text/css" href="../css/qc_css.css">
@@ -40,11 +20,16 @@
 		</ul>
 	</div>
 	<div class="div-col M6 L5">
-	   	<uc2:pagebarinc ID="PageBarInc1" runat="server" /> 
+	   	<asp:Label ID="lblRecordNum" runat="server" />
 	   	<ul class="ul-left-row">
 	    	<li class="li-row">
                 <div class="div-col M6 L6">
-                    <uc1:pagbuttoninc ID="PagButtonInc1" runat="server" />
+                    <asp:LinkButton ID="btnFirst" runat="server" /><asp:Label ID="lblFirst" runat="server" />
+                    <asp:LinkButton ID="btnPre" runat="server" /><asp:Label ID="lblPre" runat="server" />
+                    <asp:LinkButton ID="btnNext" runat="server" /><asp:Label ID="lblNext" runat="server" />
+                    <asp:LinkButton ID="btnLast" runat="server" /><asp:Label ID="lblLast" runat="server" />
+                    <asp:Label ID="lblCurPage" runat="server" /><asp:Label ID="lblPageNum" runat="server" />
+                    <asp:TextBox ID="txtCurPage" runat="server" /><asp:Button ID="btnGo" runat="server" />
                 </div> 
 		    </li>
 		</ul>

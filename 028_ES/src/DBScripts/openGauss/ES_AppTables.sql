@@ -4100,3 +4100,10 @@ alter table ES_VWiGroup add column if not exists TId int
 ;
 alter table ES_VWiGroup add column if not exists SubState int
 ;
+-- ES_v_DeptAdmin: the departments a user administers (ESUserRepo's ChargeDeptIds), as ESDeptRepo.SetAdmin records them:
+-- the role Dept Admin for a department in ES_UserRole_Dept.
+create or replace view ES_v_DeptAdmin as
+select distinct d.UserId, d.DeptId
+from ES_UserRole_Dept d
+join ES_Role r on r.RoleId = d.RoleId and r.RoleName = 'Dept Admin'
+;

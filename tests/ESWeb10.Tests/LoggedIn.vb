@@ -1,0 +1,119 @@
+Imports System.IO
+Imports System.Text
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Web.SessionState
+Imports CLDBCommon
+Imports ES_Pub_Functions
+Imports ESWeb10.ESWeb10
+
+''' <summary>
+''' The site's pages in-process, behind the login, which the licence check refuses here: an ASP.NET application domain of
+''' the site's copy (ApplicationHost), whose session holds what a login past the check leaves. The test makes the user's
+''' connection state (as the core's GetInitConn hands it, with the user's flags and the licence's answer: feature 6,
+''' unlimited users) and runs the site's own EsWebCore.AfterLogin on it for the rest; then opens a page in that session.
+''' </summary>
+Public Class PageHost
+    Inherits MarshalByRefObject
+    Private m_session As HttpSessionStateContainer
+
+    ''' <summary>Starts the application domain of the site at root (its bin holds this assembly, see Site).</summary>
+    Public Shared Function Start(root As String) As PageHost
+        Return CType(ApplicationHost.CreateApplicationHost(GetType(PageHost), "/", root), PageHost)
+    End Function
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    ''' <summary>A new session, logged in as user userId of the application database db.</summary>
+    Public Sub LogIn(db As String, userId As Integer)
+        m_session = New HttpSessionStateContainer(Guid.NewGuid().ToString("N").Substring(0, 24), New SessionStateItemCollection(),
+            New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
+        Dim ctx As HttpContext = Context("ESWeb10/ESWeb10/Main1.aspx", "", Nothing, New StringWriter())
+        Dim thisConn As New connInfo
+        Dim st As CESTypeConnState = DBHelper.GetConnBeforeLogin("127.0.0.1", 7777, db, Path.Combine(HttpRuntime.BinDirectory, "server.ini"))
+        st.isWeb = True
+        Dim users As New ESUserRepo
+        users.Connect(st, "", "")
+        Dim u As ESUser = users.GetOne(userId, Nothing, True, False, True, False, Nothing)
+        If u Is Nothing Then Throw New InvalidOperationException(users.ErrDescription)
+        st.loginInfo.userId = u.Id
+        st.loginInfo.userLogin = u.Login
+        st.loginInfo.userName = u.Name
+        st.loginInfo.isAdmin = u.IsAdministrator
+        st.loginInfo.isDeptAdmin = u.IsDeptAdmin
+        st.loginInfo.isProcessAdmin = u.IsProcAdmin
+        st.loginInfo.isAuthAdmin = u.IsAuthAdmin
+        st.loginInfo.isDesigner = u.IsDesigner
+        st.loginInfo.chargeDeptId = u.ChargeDeptIds
+        st.loginInfo.feature = 6
+        thisConn.loginAppName = db
+        thisConn.loginType = CESEnum_LoginType.LT_LocalAcct
+        thisConn.m_stateForEsCore3 = st
+        thisConn.clnVersion = ""
+        thisConn.feature = 6
+        thisConn.un = -1
+        EsWebCore.AfterLogin(thisConn, True, ctx.Session, HttpRuntime.AppDomainAppPath & "chart\", False)
+    End Sub
+
+    ''' <summary>Opens a page (path and query from the web root) in the session, posting form (url-encoded) if given;
+    ''' returns the status code, a new line and the page, or the exception that the page raised.</summary>
+    Public Function Open(url As String, Optional form As String = Nothing) As String
+        Dim parts() As String = url.Split({"?"c}, 2)
+        Dim output As New StringWriter()
+        Dim ctx As HttpContext = Context(parts(0), If(parts.Length > 1, parts(1), ""), form, output)
+        Try
+            Dim page As IHttpHandler = UI.PageParser.GetCompiledPageInstance("~/" & parts(0), HttpRuntime.AppDomainAppPath & parts(0), ctx)
+            ctx.Handler = page
+            page.ProcessRequest(ctx)
+            ctx.Response.Flush()
+            Return ctx.Response.StatusCode & vbLf & If(ctx.Response.RedirectLocation, "") & output.ToString()
+        Catch ex As Exception
+            Return "500" & vbLf & ex.ToString()
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Function
+
+    ''' <summary>What the session holds under key (as text).</summary>
+    Public Function SessionValue(key As String) As String
+        Return If(m_session(key), "").ToString()
+    End Function
+
+    Private Function Context(page As String, query As String, form As String, output As TextWriter) As HttpContext
+        Dim ctx As New HttpContext(New Request(page, query, form, output))
+        SessionStateUtility.AddHttpSessionStateToContext(ctx, m_session)
+        HttpContext.Current = ctx
+        Return ctx
+    End Function
+
+    ''' <summary>A browser's GET, or its POST of a form.</summary>
+    Private Class Request
+        Inherits SimpleWorkerRequest
+        Private ReadOnly m_form As Byte()
+
+        Public Sub New(page As String, query As String, form As String, output As TextWriter)
+            MyBase.New(page, query, output)
+            If form IsNot Nothing Then m_form = Encoding.UTF8.GetBytes(form)
+        End Sub
+
+        Public Overrides Function GetHttpVerbName() As String
+            Return If(m_form Is Nothing, "GET", "POST")
+        End Function
+
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return m_form
+        End Function
+
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return m_form IsNot Nothing
+        End Function
+
+        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
+            If m_form IsNot Nothing AndAlso index = HeaderContentType Then Return "application/x-www-form-urlencoded"
+            If m_form IsNot Nothing AndAlso index = HeaderContentLength Then Return m_form.Length.ToString()
+            Return MyBase.GetKnownRequestHeader(index)
+        End Function
+    End Class
+End Class
