@@ -11,7 +11,8 @@ Imports ESWeb10.ESWeb10
 ''' The site's pages in-process, behind the login, which the licence check refuses here: an ASP.NET application domain of
 ''' the site's copy (ApplicationHost), whose session holds what a login past the check leaves. The test makes the user's
 ''' connection state (as the core's GetInitConn hands it, with the user's flags and the licence's answer: feature 6,
-''' unlimited users) and runs the site's own EsWebCore.AfterLogin on it for the rest; then opens a page in that session.
+''' unlimited users) and runs the site's own EsWebCore.AfterLogin on it for the rest, and the grid style that ESVbPub.AfterLoginOnUI then reads
+''' (publicCls.ReturnStr); then opens a page in that session.
 ''' </summary>
 Public Class PageHost
     Inherits MarshalByRefObject
@@ -55,6 +56,7 @@ Public Class PageHost
         thisConn.feature = 6
         thisConn.un = -1
         EsWebCore.AfterLogin(thisConn, True, ctx.Session, HttpRuntime.AppDomainAppPath & "chart\", False)
+        publicCls.ReturnStr(thisConn, New UI.Page())
     End Sub
 
     ''' <summary>Opens a page (path and query from the web root) in the session, posting form (url-encoded) if given;

@@ -161,6 +161,15 @@ Public Class PagesBeforeLoginTests
         End Using
     End Sub
 
+    ''' <summary>A check of the verification code without a code, or a call without an operation type, answers its error number and message.</summary>
+    <Fact>
+    Public Sub AMissingCodeOrTypeAnswersItsError()
+        Using c = m_site.Client()
+            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""No verification code was sent""", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=1").Result)
+            Assert.Matches("""errNum"":484.*""errMsg"":""No operation type", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx").Result)
+        End Using
+    End Sub
+
     ''' <summary>The error window that a page's errWindow.errDebug opens shows the error's number and message, the message as text.</summary>
     <Fact>
     Public Sub TheErrorWindowShowsTheErrorAsText()

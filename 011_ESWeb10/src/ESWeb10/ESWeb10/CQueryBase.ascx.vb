@@ -2,7 +2,7 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI
 
 Namespace ESWeb10.ESWeb10
-Partial Class Uo_Pagination
+Public Partial Class Uo_Pagination
     Inherits System.Web.UI.UserControl
 
     Public mRm As System.Resources.ResourceManager = Global.ESWeb10.Resources.res.ResourceManager

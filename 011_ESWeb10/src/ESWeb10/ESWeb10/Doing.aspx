@@ -42,6 +42,7 @@
                       <div style="OVERFLOW: auto; width: 100%; HEIGHT: 100%">
                       
                           <asp:DataGrid id="dbGrid1" runat="server" Visible="False" width="100%" AllowSorting="True">
+                          <Columns><asp:ButtonColumn CommandName="Select" /><asp:ButtonColumn CommandName="undo" /></Columns>
                           </asp:DataGrid></div>
 </div>
 </form>

@@ -19,7 +19,7 @@ Imports System.Web
 Imports ESWeb10.ESWeb10.inc
 
 Namespace ESWeb10.ESWeb10
-Partial Class afterPrint
+Public Partial Class afterPrint
     Inherits ESBasePage
 
     Private mbHasError As Boolean = False

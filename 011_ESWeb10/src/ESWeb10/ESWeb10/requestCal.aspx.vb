@@ -9,7 +9,7 @@ Imports ESCal3
 
 Imports ESWeb10.ESWeb10.inc
 Namespace ESWeb10.ESWeb10
-Partial Class RequestUrl_requestCal
+Public Partial Class RequestUrl_requestCal
     Inherits ESBasePage
 
     Private msT As String

@@ -1,0 +1,15 @@
+<%@ Control Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.Uo_Pagination" %>
+<asp:Label ID="lblRecordNum" runat="server" />
+<asp:LinkButton ID="btnFirst" runat="server" />
+<asp:Label ID="lblFirst" runat="server" />
+<asp:LinkButton ID="btnPre" runat="server" />
+<asp:Label ID="lblPre" runat="server" />
+<asp:LinkButton ID="btnNext" runat="server" />
+<asp:Label ID="lblNext" runat="server" />
+<asp:LinkButton ID="btnLast" runat="server" />
+<asp:Label ID="lblLast" runat="server" />
+<asp:CheckBox ID="chkFilter" runat="server" />
+<asp:Label ID="lblCurPage" runat="server" />
+<asp:Label ID="lblPageNum" runat="server" />
+<asp:TextBox ID="txtCurPage" runat="server" />
+<asp:Button ID="btnGo" runat="server" />

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" Class="ESWeb10.ESWeb10.EsWebPushResult" %>

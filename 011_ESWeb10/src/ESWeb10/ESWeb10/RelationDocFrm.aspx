@@ -1,0 +1,9 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.dmRelationFrm" %>
+<html>
+<head runat="server"><title>ES</title></head>
+<body>
+<form id="form1" runat="server">
+<asp:DataGrid ID="dbGrid1" runat="server" />
+</form>
+</body>
+</html>

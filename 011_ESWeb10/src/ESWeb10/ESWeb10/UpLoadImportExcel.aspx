@@ -1,0 +1,8 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.UpLoadImportExcel" %>
+<html>
+<head runat="server"><title>ES</title></head>
+<body>
+<form id="form1" runat="server">
+</form>
+</body>
+</html>

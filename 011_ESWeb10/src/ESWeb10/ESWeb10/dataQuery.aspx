@@ -1,0 +1,33 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.Appfunc_dataQuery" %>
+<html>
+<head runat="server"><title>ES</title></head>
+<body>
+<form id="Form1" runat="server">
+<input type="button" id="btnCreateWord" runat="server" />
+<asp:ScriptManager ID="ScriptManager1" runat="server" />
+<asp:TextBox ID="txtSearch" runat="server" />
+<input type="button" id="btnSearch" runat="server" />
+<asp:LinkButton ID="btnGotoCond" runat="server" />
+<div id="exportDataList" runat="server"></div>
+<div id="export" runat="server"></div>
+<asp:Label ID="lbl0" runat="server" />
+<asp:UpdatePanel ID="UpdatePanel1" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
+<asp:DataGrid ID="dbGrid0" runat="server" />
+<asp:Label ID="lblRecordNum" runat="server" />
+<asp:LinkButton ID="btnFirst" runat="server" />
+<asp:Label ID="lblFirst" runat="server" />
+<asp:LinkButton ID="btnPre" runat="server" />
+<asp:Label ID="lblPre" runat="server" />
+<asp:LinkButton ID="btnNext" runat="server" />
+<asp:Label ID="lblNext" runat="server" />
+<asp:LinkButton ID="btnLast" runat="server" />
+<asp:Label ID="lblLast" runat="server" />
+<asp:Label ID="lblCurPage" runat="server" />
+<asp:Label ID="lblPageNum" runat="server" />
+<asp:TextBox ID="txtCurPage" runat="server" />
+<asp:Button ID="btnGo" runat="server" />
+<asp:CheckBox ID="cbxDetailPager" runat="server" />
+<asp:Panel ID="panelMain" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,14 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.Main_showError" %>
+<html>
+<head runat="server"><title>ES</title></head>
+<body>
+<form id="form1" runat="server">
+<asp:Label ID="lblTitle" runat="server" />
+<asp:Label ID="Label1" runat="server" />
+<asp:Label ID="lblNumber" runat="server" />
+<asp:Label ID="Label2" runat="server" />
+<asp:Label ID="lblError" runat="server" />
+<asp:Label ID="lblDesc" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,9 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.selectReplacer" %>
+<html>
+<head runat="server"><title>ES</title></head>
+<body>
+<form id="Form1" runat="server">
+<asp:DropDownList ID="cboReplacer" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,23 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb10.ESWeb10.sysConnection" %>
+<html>
+<head runat="server"><title>ES</title></head>
+<body>
+<form id="form1" runat="server">
+<asp:Button ID="btnDisConnect" runat="server" />
+<asp:DataGrid ID="dbGrid1" runat="server" />
+<asp:Label ID="lblRecordNum" runat="server" />
+<asp:LinkButton ID="btnFirst" runat="server" />
+<asp:Label ID="lblFirst" runat="server" />
+<asp:LinkButton ID="btnPre" runat="server" />
+<asp:Label ID="lblPre" runat="server" />
+<asp:LinkButton ID="btnNext" runat="server" />
+<asp:Label ID="lblNext" runat="server" />
+<asp:LinkButton ID="btnLast" runat="server" />
+<asp:Label ID="lblLast" runat="server" />
+<asp:Label ID="lblCurPage" runat="server" />
+<asp:Label ID="lblPageNum" runat="server" />
+<asp:TextBox ID="txtCurPage" runat="server" />
+<asp:Button ID="btnGo" runat="server" />
+</form>
+</body>
+</html>
