@@ -1442,7 +1442,7 @@ public partial class ESUserRepo : BOSet
     /// Passes (in department deptId, 0 keeps it, with the roles roleIds) or rejects (with reason) the registrations of the
     /// users userIds: the registration and the account take the state, the approver and the time.
     /// </summary>
-    public bool RegAudit(string userIds, bool passed, int deptId, string roleIds, string reason, int global)
+    public bool RegAudit(string userIds, bool passed, int deptId, string roleIds, string reason, int global = 0)
     {
         bool bt = false;
         try

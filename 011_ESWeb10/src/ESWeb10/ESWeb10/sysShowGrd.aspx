@@ -15,7 +15,7 @@
 <div id="searchbox" runat="server"></div>
 <asp:TextBox ID="txtSearch" runat="server" />
 <input type="button" id="btnSearch" runat="server" />
-<asp:DataGrid ID="grd" runat="server" />
+<asp:DataGrid ID="grd" runat="server"><Columns><asp:TemplateColumn /></Columns></asp:DataGrid>
 <asp:Label ID="lblRecordNum" runat="server" />
 <asp:LinkButton ID="btnFirst" runat="server" />
 <asp:Label ID="lblFirst" runat="server" />

@@ -205,11 +205,11 @@ Public Class sysShowGrd
     '生成部门列表
     Private Sub BuildGrdDepts(ByVal sCurPage As String, ByVal sSorExp As String)
         Dim idx As Integer
-        Dim dept As ESDept = New ESCore3.ESDept
-        Dim depts As ESDepts = New ESCore3.ESDepts
+        Dim dept As ESDept = New ESDept
+        Dim depts As ESDepts = New ESDepts
         Dim row As DataRow
         Dim t As DataTable = New DataTable
-        Dim home As ESCore3.ESHome = New ESHome
+        Dim home As ESHome = New ESHome
         Dim localDeptId As Integer = 0
         Dim oDepts As ESDeptRepo = New ESDeptRepo()
         Dim oHomeRepo As ESHomeRepo = New ESHomeRepo()
@@ -240,7 +240,7 @@ Public Class sysShowGrd
 
             If depts.Count > 0 Then
                 For idx = 0 To depts.Count - 1
-                    Dim dept1 As ESCore3.ESDept = depts.Item(idx)
+                    Dim dept1 As ESDept = depts.Item(idx)
                     If dept1.No <> "_out" And dept1.No <> "_root" Then
                         row = t.NewRow
                         row(0) = dept1.No
@@ -384,13 +384,13 @@ Public Class sysShowGrd
             End If
             For idx = 0 To users.Count - 1
                 row = t.NewRow
-                Dim user1 As ESCore3.ESUser = users.Item(idx)
+                Dim user1 As ESUser = users.Item(idx)
                 row(0) = user1.Id
                 row(1) = user1.Name
                 row(2) = user1.Login
                 row(3) = user1.DeptName
                 row(4) = IIf(user1.BuiltIn = True, mRm.GetString("S00491"), "")
-                row(5) = IIf(user1.Locked = True, mRm.GetString("S00295"), IIf(user1.AccState = ESCoreConst.CESEnum_UserState.esUserAccDormant, mRm.GetString("S01100"), ""))
+                row(5) = IIf(user1.Locked = True, mRm.GetString("S00295"), IIf(user1.AccState = CESEnum_AccState.disable, mRm.GetString("S01100"), ""))
                 row(6) = IIf(user1.IsAdministrator, 1, 0)
                 user1 = Nothing
                 t.Rows.Add(row)
