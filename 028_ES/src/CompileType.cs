@@ -613,6 +613,8 @@ public enum CESEnum_KeyName : int {
     RtName = esByRt,
     keyLogName = esbylogin,
     knId = esById,
+    // IESWebCore.UserCanNewCase's spelling: the key is the template's id.
+    KN_RT = esById,
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -1214,6 +1216,15 @@ public enum CESEnum_TabStyle : int {
     ESSHEET_BIGHEAD1_UP = simple,
     ESSHEET_BIGHEAD2_ONE = simple,
     ESSHEET_BIG_HEAD_DEFINED = simple,
+    // EsFuncBook.GetVal's spellings.
+    Direct = simple,
+    Tc = byRow,
+    Br = byCol,
+    Ex = cross,
+    // IEsWebPushResult's spellings.
+    Table_Style_Row = byRow,
+    Table_Style_Col = byCol,
+    Table_Style_Dic = cross,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,

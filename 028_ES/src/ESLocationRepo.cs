@@ -46,6 +46,17 @@ public class ESLocationRepo : BOSet
         if (!m_oDba.ExecSql(ref sql, ps)) ThrowError(m_oDba.errDescription);
     }
 
+    /// <summary>
+    /// The location recorded for field rtfId in row rowIndex of case rcId; where none is recorded, one that holds only
+    /// the cell's address text, with no coordinates yet.
+    /// </summary>
+    public ESLocation GetLocation(string rcId, int rtfId, int rowIndex, string address)
+    {
+        foreach (ESLocation x in GetLocations(rcId))
+            if (x.RtfId == rtfId && x.RowIndex == rowIndex) return x;
+        return new ESLocation { RtfId = rtfId, RowIndex = rowIndex, Address = address ?? "" };
+    }
+
     /// <summary>The locations recorded for case rcId, each with the field and row it belongs to.</summary>
     public List<ESLocation> GetLocations(string rcId)
     {

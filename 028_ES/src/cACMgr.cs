@@ -10,6 +10,13 @@ public class cACMgr: BaseDBOperator
     // key:  获取可建模模板的关键信息
     // userId:  当前用户Id
     // 返回被匹配模板的rtID    
+    /// <summary>UserCanNewCase without the caller wanting the user's rights on the template.</summary>
+    public bool UserCanNewCase(CESEnum_KeyName keyType, string key, int userId, ref string rtId)
+    {
+        cUserTmpAcl userTmpAcl = null;
+        return UserCanNewCase(keyType, key, userId, ref rtId, ref userTmpAcl);
+    }
+
     public bool UserCanNewCase(
         CESEnum_KeyName keyType,
         string key,

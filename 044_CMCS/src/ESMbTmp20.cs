@@ -151,7 +151,8 @@ public class ESMbTmp20 : BOSet
 
             //2)根据CGA过程组合成拼接模式的模板
             this.pMbTablesObj = new ESMbTables20(m_oConnState);
-            this.tables = this.pMbTablesObj.GetAll(rtId,scenarioType,sids, tId);
+            this.pMbTablesObj.GetAll(rtId, scenarioType, tId);
+            this.tables = this.pMbTablesObj.MbTables;
         }
         catch (Exception exp)
         {

@@ -30,7 +30,7 @@ Namespace ESWeb10
         Public Sub New()
         End Sub
 
-        Public Sub AddItem(ByVal msg As String, ByVal wiId As String)
+        Public Sub AddItem(ByVal msg As String, Optional ByVal wiId As String = "")
             Me.list.Add(New DataMessage(msg, wiId))
         End Sub
 

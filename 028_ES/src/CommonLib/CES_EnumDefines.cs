@@ -56,7 +56,12 @@ namespace CommonLib
         edit,    // 编辑
         create,   // 新建
         editOrCreate,
-        showOrCreate
+        showOrCreate,
+        // EsFuncBook.OpenLink's spellings.
+        Open = Show,
+        DlgViewList = edit,
+        TxzList = create,
+        CreateOrOpen = showOrCreate,
     }
 
     public enum ESClassType:int

@@ -2,6 +2,7 @@ Imports ES.Data.Models
 Imports ES.Data.Models.ESSignature
 Imports ESServices.Repositories
 Imports ES.Data.Models.ESRtFldSign
+Imports GardaLia
 
 Namespace ESWeb10.ESWeb10
 ''' <summary>
@@ -10,7 +11,7 @@ Namespace ESWeb10.ESWeb10
 ''' changing it. Errors are kept in m_err and read through err().
 ''' </summary>
 Public Class EsFuncBook
-    Dim m_err As New CesError
+    Dim m_err As New ESDm.CesError
     Dim conn As connInfo
     Dim esb As BaseBook
     Dim session As System.Web.SessionState.HttpSessionState
@@ -21,7 +22,7 @@ Public Class EsFuncBook
     ''' </summary>
     Dim mo_tmpl As ESMbTmp20
 
-    Public Function err() As ICesError
+    Public Function err() As ESDm.ICesError
         Return m_err
     End Function
     Public Function BaseBook() As BaseBook
@@ -67,23 +68,23 @@ Public Class EsFuncBook
             End If
         End If
 
-        Dim instFile As New ucYEfsu3gkOGDP7DyR.lxV3MZrtguDob6d8II(sourceFileName,
+        Dim instFile As New CaseFile(sourceFileName,
                                                                           baseBook.BookProp.kk,
                                                                           opType, extraParas, Server, displayName)
-        instFile.SR7DWuSMLk(Me.conn.OwIcKvnIVD)
-        instFile.OR0DLZtQad(Me.rm)
+        instFile.SetLocalDba(Me.conn.OwIcKvnIVD)
+        instFile.SetResourceManager(Me.rm)
 
         Dim savedPath As String
         ' The default target path comes from instFile; it is replaced by fileFullPathOnServer when
         ' one is given.
-        savedPath = instFile.U3LDGUWpnS()
+        savedPath = instFile.DefaultPath()
 
         If opType = UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67080) Or opType = UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67106) Then
 
             ' An existing server file is passed to instFile and used as it is; otherwise the
             ' uploaded file is written to the default path.
             If Not String.IsNullOrEmpty(fileFullPathOnServer) Then
-                instFile.GqwDQ0Pxmr(fileFullPathOnServer)
+                instFile.UseFile(fileFullPathOnServer)
                 savedPath = fileFullPathOnServer
             Else
                 file.SaveAs(savedPath)
@@ -92,7 +93,7 @@ Public Class EsFuncBook
 
         ' In barcode mode the reply is the calculation result in data, and msg is left as it was.
         ' Otherwise msg is a prefix chosen by opType followed by the saved path.
-        If instFile.hHjDMjSanD Then
+        If instFile.Save() Then
             Dim thisDatarequestcalToMb As DataRequestCalToMb
             If forBarcode = UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67130) Then
                 thisDatarequestcalToMb = SplitBarcodeText(baseBook, paraIEsWebPushResult, extraParas, barcodeText)
@@ -108,7 +109,7 @@ Public Class EsFuncBook
 
             End If
         Else
-            m_err.SetError(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67192) + instFile.J5g8leKb4w.ErrDescription)
+            m_err.SetError(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67192) + instFile.Err.ErrDescription)
             Return False
         End If
         Return True
@@ -234,7 +235,7 @@ Public Class EsFuncBook
         ' The book is stored in session before the recent list is updated and the reply is built.
         EsWebCore.SaveBookToSession(session, Me.esb)
         If addRecent Then
-            esm.SaveURecent(conn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_URecType.Car, rtId)
+            esm.SaveURecent(conn.m_stateForEsCore3.loginInfo.userId, Enum_URecType.Car, rtId)
         End If
         NewCase = toDataRepCaseToMb(Me.esb, mo_tmpl, CType(colSpecNode.Item(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67404)), Hashtable))
     End Function
@@ -262,21 +263,21 @@ Public Class EsFuncBook
         Dim thisTdId As Integer = Integer.Parse(parentKeys(0))
         Dim thisRtfId As Integer = Integer.Parse(parentKeys(1))
         Dim withType As Integer = Integer.Parse(parentKeys(2))
-        Dim thisTree As New TqHlLs1eIuy2AL7fCQ.OcSN9dE4roW609Yr4P(conn, True, baseBook.BookProp)
-        thisTree.CRWRljdvd(baseBook.moTpRoot)
-        thisTree.H68GZXMUA(baseBook.ArrV(), 0, 0, filter)
-        thisTree.vCZQeV6df(baseBook.EsTables(), thisTdId, thisRtfId, withType, baseBook.Tables)
-        If Not thisTree.epSa6tWmTU(treeName, thisRtfId) Then
-            m_err.CheckExecIsOk(thisTree.JvcamFnhfP)
+        Dim thisTree As New EsPopTree(conn, True, baseBook.BookProp)
+        thisTree.SetTpRoot(baseBook.moTpRoot)
+        thisTree.InitForCase(baseBook.ArrV(), 0, 0, filter)
+        thisTree.InitFldWithId(baseBook.EsTables(), thisTdId, thisRtfId, withType, baseBook.Tables)
+        If Not thisTree.Init(treeName, thisRtfId) Then
+            m_err.CheckExecIsOk(thisTree.m_err)
             Return Nothing
         End If
         Dim oRes As New DataTreeToMb
         Dim tmpTree As ESStdTree = thisTree.tree
-        oRes.mia = thisTree.sjlaJya57h.StdMia
-        ' Multi-select applies only when ioUaH7E72s is set and Hn2airny0K is not 1.
-        oRes.multiSel = If(thisTree.ioUaH7E72s AndAlso thisTree.Hn2airny0K <> 1, True, False)
+        oRes.mia = thisTree.FldStd.StdMia
+        ' Multi-select applies only when IsMultiSelect is set and MaxSelNum is not 1.
+        oRes.multiSel = If(thisTree.IsMultiSelect AndAlso thisTree.MaxSelNum <> 1, True, False)
         oRes.leafOnly = tmpTree.LeafOnly
-        oRes.retType = thisTree.voNaA2eR4M
+        oRes.retType = thisTree.RetType
         oRes.splitChar = tmpTree.SplitChar
         tmpTree = Nothing
 
@@ -284,9 +285,9 @@ Public Class EsFuncBook
         Dim nUBnd As Integer
 
         ra = Nothing
-        ' tvbz2a0ys fills ra as a 3 x n array holding key, value and parent key per column, and
+        ' GetLocalData fills ra as a 3 x n array holding key, value and parent key per column, and
         ' returns its upper bound. A bound of -1 gives an empty node list.
-        nUBnd = thisTree.tvbz2a0ys(ra)
+        nUBnd = thisTree.GetLocalData(ra)
         Dim ix As Integer
         Dim thisDTN As DataTreeToMb.DataNodeOfTree
         For ix = 0 To nUBnd
@@ -317,14 +318,14 @@ Public Class EsFuncBook
         thisList.InitForCase(baseBook.ArrV, 0, 0, filter)
         thisList.InitFldWithId(baseBook.EsTables, thisTdId, thisRtfId, withType, baseBook.Tables)
 
-        If Not thisList.O0jdUpIcH(listName, thisRtfId) Then
+        If Not thisList.Init(listName, thisRtfId) Then
             m_err.CheckExecIsOk(thisList.m_err)
             Return Nothing
         End If
         Dim oRes As New DataListToMb
         Dim ra
         ra = Nothing
-        ra = thisList.d7k7plPnB
+        ra = thisList.GetTreeNode()
         Dim ix As Integer
         Dim nUBnd As Integer
         Dim nUBndProp As Integer
@@ -362,7 +363,7 @@ Public Class EsFuncBook
         sIdx = ""
 
         ' Fills pRowCnt, ra, the total page count, colBegin and sIdx for the requested page.
-        If Not thisList.e0U5qwawy(pRowCnt, pageBaseOne, ra, stotlPage, colBegin, search, True, sIdx, treeName, oRes.fIds) Then
+        If Not thisList.GetData(pRowCnt, pageBaseOne, ra, stotlPage, colBegin, search, True, sIdx, treeName, oRes.fIds) Then
             m_err.CheckExecIsOk(thisList.m_err)
             Return Nothing
         End If
@@ -388,8 +389,8 @@ Public Class EsFuncBook
                     If IsDBNull(strT) OrElse IsNothing(strT) Then
                         strT = ""
                     End If
-                    If Not PubWeb.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
-                        PubWeb.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
+                    If Not pubfunc.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
+                        pubfunc.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
                     End If
                     thisDLO.v.Add(strT)
                 Next
@@ -397,7 +398,7 @@ Public Class EsFuncBook
                 oRes.items.Add(thisDLO)
             Next
             ' fillInfo is sent only when the page has rows.
-            oRes.fillInfo = thisList.jm1CiNbuT(mo_tmpl.MbTablesObj)
+            oRes.fillInfo = thisList.GetFillInfo(mo_tmpl.MbTablesObj)
         End If
         Return oRes
     End Function
@@ -468,8 +469,8 @@ Public Class EsFuncBook
         ' Non-Direct tables allow nulls in the condition.
         bWithNull = thisTab.Style <> CESEnum_TabStyle.Direct
         beginPnt = New xlRng
-        beginPnt.Tv9JPRD5Xc(R, C, R, C, Sh)
-        ruleFld.o8Bco8ScRv(repVar, thisTab.tabId, bWithNull, beginPnt, True)
+        beginPnt.setRng(R, C, R, C, Sh)
+        ruleFld.Rule_GetRepVar(repVar, thisTab.tabId, bWithNull, beginPnt, True)
         rsOps = appCalVar.ApplySimple(resRepVar, 0, 1, "", "", "", "", Nothing)
 
 
@@ -491,7 +492,7 @@ Public Class EsFuncBook
 
             ' SetFldStdInfoOnDynamic changes thisFld. Its std details are copied only when a name
             ' came back.
-            EsWebCore.SetFldStdInfoOnDynamic(thisFld, stdVal.ToString, ES.Data.Models.CESEnum_StdType.Std)
+            EsWebCore.SetFldStdInfoOnDynamic(thisFld, stdVal.ToString, CESEnum_StdType.Std)
 
             If thisFld.stdName <> "" Then
                 mia = thisFld.StdMia
@@ -661,7 +662,7 @@ Public Class EsFuncBook
                 arr_task_list.Add(selectedUsers)
                 ' Each task entry is the node id and paraKind joined by a separator.
                 Dim ls_taskInfo As String = iNodeId & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67714) & sParaKind
-                PubWeb.f_appItemToList(ls_taskInfo, ls_tasksInfo, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67720), True)
+                pubfunc.f_appItemToList(ls_taskInfo, ls_tasksInfo, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67720), True)
             Next lIx
             session(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67726)) = arr_task_list
             oRes.tasksInfo = ls_tasksInfo
@@ -787,12 +788,12 @@ lblEnd:
                             esDept.Name = esDept.Name.Replace(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68048), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68054)).Replace(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68060), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68066))
                         End If
                         strT = esDept.Id.ToString + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68072) + esDept.Name + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68078) + esDept.SuperId.ToString
-                        PubWeb.f_appItemToList(strT, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68084), True)
+                        pubfunc.f_appItemToList(strT, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68084), True)
 
                     Next
 
                     sJStr = oneUser.Id.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68090) & oneUser.Name
-                    PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68096), True)
+                    pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68096), True)
                 Next
 
             Else
@@ -810,11 +811,11 @@ lblEnd:
                             Continue For
                         End If
                         sJStr = thisRole.RoleId.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68120) & thisRole.RoleName
-                        PubWeb.f_appItemToList(sJStr, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68126), True)
+                        pubfunc.f_appItemToList(sJStr, sClsInfs, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68126), True)
                     Next
 
                     sJStr = oneUser.Id.ToString & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68132) & oneUser.Name
-                    PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68138), True)
+                    pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68138), True)
                 Next
             End If
 
@@ -827,7 +828,7 @@ lblEnd:
                     ' A user matches when its wrapped DeptId occurs in the wrapped cls text.
                     If InStr(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68144) & cls & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68150), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68156) & oneUser.DeptId & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68162)) > 0 Then
                         sJStr = oneUser.Id.ToString() & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68168) & oneUser.Name
-                        PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68174), True)
+                        pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68174), True)
                     End If
                 Next
             Else
@@ -841,7 +842,7 @@ lblEnd:
                         oneUser = thisUsers.Item(counts)
                         If InStr(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68180) & oneUser.RoleNames & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68186), UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68192) & oneRole.Name & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68198)) > 0 Then
                             sJStr = oneUser.Id.ToString() & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68204) & oneUser.Name
-                            PubWeb.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68210), True)
+                            pubfunc.f_appItemToList(sJStr, sUsers, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68210), True)
                         End If
                     Next counts
                 Next k
@@ -905,7 +906,7 @@ lblEnd:
                 Else
                     ' Fields without their own message are collected and reported in one message
                     ' at the end.
-                    PubWeb.f_appItemToList(thisFld.Title, nErrFld, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68300), True)
+                    pubfunc.f_appItemToList(thisFld.Title, nErrFld, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68300), True)
                 End If
 
             End If
@@ -943,7 +944,7 @@ lblEnd:
             If esb.BookProp.wftId > 0 Then
                 .wftId = esb.BookProp.wftId
             End If
-            .Op = IIf(esb.BookProp.IsNew, ES.Data.Models.Enum_esRuleOp.新建, ES.Data.Models.Enum_esRuleOp.修改)
+            .Op = IIf(esb.BookProp.IsNew, Enum_esRuleOp.新建, Enum_esRuleOp.修改)
         End With
 
         rules = ruleRepo.GetAll(filter)
@@ -956,7 +957,7 @@ lblEnd:
         Dim i As Integer
         For i = 0 To rules.Count - 1
             thisRule = rules.Item(i)
-            PubWeb.f_appItemToList(thisRule.RuleId, ruleIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68328), True)
+            pubfunc.f_appItemToList(thisRule.RuleId, ruleIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68328), True)
         Next i
         If String.IsNullOrEmpty(ruleIds) Then Return True
 
@@ -1015,13 +1016,13 @@ lblEnd:
     ''' </summary>
     Private Function Open(ByVal c As String, ByVal d As Boolean, Optional ByVal e As Integer = 0) As Boolean
         Me.mo_tmpl = New ESMbTmp20(conn.m_stateForEsCore3)
-        Dim scenario As ES.Data.Models.Enum_ScenarioType
+        Dim scenario As Enum_ScenarioType
         If d Then
-            scenario = ES.Data.Models.Enum_ScenarioType.预览
+            scenario = Enum_ScenarioType.预览
         ElseIf e = 0 Then
-            scenario = ES.Data.Models.Enum_ScenarioType.单表单新建
+            scenario = Enum_ScenarioType.单表单新建
         Else
-            scenario = ES.Data.Models.Enum_ScenarioType.独立表查询
+            scenario = Enum_ScenarioType.独立表查询
         End If
         If Not mo_tmpl.GetOne(c, scenario, e) Then
             m_err.CheckExecIsOk(mo_tmpl.ErrInfo, "")
@@ -1035,7 +1036,7 @@ lblEnd:
     Public Function DeleteRow(baseBook As BaseBook, paraIEsWebPushResult As IEsWebPushResult, tId As Integer, rnBaseZero As Integer) As DataDelRowToMb
         Me.esb = baseBook
         pushFirstValueSetChangedLog(paraIEsWebPushResult)
-        Me.esb.ceQafAnwVU(tId, rnBaseZero)
+        Me.esb.RemoveData(tId, rnBaseZero)
         EsWebCore.SaveBookToSession(session, Me.esb)
         Dim oRes As New DataDelRowToMb
         oRes.resArrV = esb.ArrVResult
@@ -1070,13 +1071,13 @@ lblEnd:
         Dim ops As Hashtable = Nothing
         Select Case type
             Case 0
-                If Not Me.esb.V3DSyEQwiK(rtfId, cn, sh, idCardText, bOpRes, bFormulaRes) Then
+                If Not Me.esb.SplitBarcodeText(rtfId, cn, sh, idCardText, bOpRes, bFormulaRes) Then
                     m_err.CheckExecIsOk(Me.esb, "")
                     Return Nothing
                 End If
             Case 1
 
-                If Not Me.esb.YndSbCxOYM(rtfId, cn, sh, idCardText, bOpRes, bFormulaRes, photoRtfId) Then
+                If Not Me.esb.SetIdCardInfo(rtfId, cn, sh, idCardText, bOpRes, bFormulaRes, photoRtfId) Then
                     m_err.CheckExecIsOk(Me.esb, "")
                     Return Nothing
                 End If
@@ -1161,12 +1162,12 @@ lblEnd:
         End If
 
         If bRowLayoutRules Then
-            Me.esb.lfSSEt3Zg8(thisRn, thisCn, thisSh)
+            Me.esb.MakeAutoIdByPosition(thisSh, thisRn, thisCn)
         End If
 
         If bColLayoutRules Then
 
-            Me.esb.IKeSkUMAjv(thisRn, thisCn, thisSh)
+            Me.esb.EncodeByPosition(thisSh, thisRn, thisCn)
 
         End If
 
@@ -1331,7 +1332,7 @@ lblEnd:
         End If
         paraIEsWebPushResult.Init(mo_tmpl.MbTablesObj, Me.esb.Tables)
         Me.esb.CacheCellsChanged = True
-        Me.esb.kpcaxmN2K1(True, paraIEsWebPushResult)
+        Me.esb.SetPushResult(True, paraIEsWebPushResult)
     End Sub
     ''' <summary>
     ''' ops is always attached; colSpecNodes is optional.
@@ -1402,7 +1403,7 @@ lblEnd:
         Dim mbField As ESMbField20
         Dim xl_field As xlField
         Dim xl_table As xlTable
-        xl_table = xlTables.item(xlTable.UfSDl5cRRY(es_mbtable.RttId))
+        xl_table = xlTables.item(xlTable.MakeLocalName(es_mbtable.RttId))
 
         dt = New DataTable
         Dim strRowIndexSpec As String
@@ -1461,7 +1462,7 @@ lblEnd:
                     ' token such as "[12]" yields 12. The whole token is later replaced by that
                     ' cell's text.
                     fldRtfId = CInt(thisStrToBeReplace.Substring(1, thisStrToBeReplace.Length - 2))
-                    xl_field = xl_table(xlField.eADJQWp96O(fldRtfId))
+                    xl_field = xl_table(xlField.MakeLocalName(fldRtfId))
                     r1 = xl_field.rng.r1
                     c1 = xl_field.rng.c1
                     ' Tc tables step one sheet row per record and Br tables one sheet column; any
@@ -1490,7 +1491,7 @@ lblEnd:
 
         For fx = 0 To es_mbtable.Fields.Count - 1
             mbField = es_mbtable.Fields.Item(fx)
-            xl_field = xl_table(xlField.eADJQWp96O(mbField.RtfId))
+            xl_field = xl_table(xlField.MakeLocalName(mbField.RtfId))
             thisField = New DataTable.DataField()
             thisField.id = mbField.RtfId
             thisField.name = mbField.Name
@@ -1595,9 +1596,9 @@ lblEnd:
         es_mbtable = mb_table
         Dim mbField As ESMbField20
         Dim xl_field As xlField
-        xl_table = xlTables.item(xlTable.UfSDl5cRRY(es_mbtable.RttId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68946))
-        xl_table_f = xlTables.item(xlTable.UfSDl5cRRY(es_mbtable.RttId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68954))
-        xl_table_d = xlTables.item(xlTable.UfSDl5cRRY(es_mbtable.RttId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68962))
+        xl_table = xlTables.item(xlTable.MakeLocalName(es_mbtable.RttId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68946))
+        xl_table_f = xlTables.item(xlTable.MakeLocalName(es_mbtable.RttId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68954))
+        xl_table_d = xlTables.item(xlTable.MakeLocalName(es_mbtable.RttId) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68962))
         dt = New DataTable
         Dim strRowIndexSpec As String
         Dim indexTextSpec As String
@@ -1653,11 +1654,11 @@ lblEnd:
                         fldRtfId = CInt(thisStrToBeReplace.Substring(1, thisStrToBeReplace.Length - 2))
                         ' A block field may belong to any of the three sub-tables; the lookup
                         ' tries them in this order and uses the first match.
-                        xl_field = xl_table(xlField.eADJQWp96O(fldRtfId))
+                        xl_field = xl_table(xlField.MakeLocalName(fldRtfId))
                         If xl_field Is Nothing Then
-                            xl_field = xl_table_f(xlField.eADJQWp96O(fldRtfId))
+                            xl_field = xl_table_f(xlField.MakeLocalName(fldRtfId))
                             If xl_field Is Nothing Then
-                                xl_field = xl_table_d(xlField.eADJQWp96O(fldRtfId))
+                                xl_field = xl_table_d(xlField.MakeLocalName(fldRtfId))
                             End If
                         End If
                         r1 = xl_field.rng.r1
@@ -1691,11 +1692,11 @@ lblEnd:
         Next
         For fx = 0 To es_mbtable.Fields.Count - 1
             mbField = es_mbtable.Fields.Item(fx)
-            xl_field = xl_table(xlField.eADJQWp96O(mbField.RtfId))
+            xl_field = xl_table(xlField.MakeLocalName(mbField.RtfId))
             If xl_field Is Nothing Then
-                xl_field = xl_table_f(xlField.eADJQWp96O(mbField.RtfId))
+                xl_field = xl_table_f(xlField.MakeLocalName(mbField.RtfId))
                 If xl_field Is Nothing Then
-                    xl_field = xl_table_d(xlField.eADJQWp96O(mbField.RtfId))
+                    xl_field = xl_table_d(xlField.MakeLocalName(mbField.RtfId))
                 End If
             End If
             thisField = New DataTable.DataField()
@@ -1825,7 +1826,7 @@ lblEnd:
         ' When the book is not left open, the current work item is added to repWiIds and a message
         ' is sent for all of them.
         If Not bLeaveBook Then
-            PubWeb.f_appItemToList(bp.WiId, repWiIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69230), True)
+            pubfunc.f_appItemToList(bp.WiId, repWiIds, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69230), True)
             Dim imMsg As New ImMsg
             imMsg.SendWiMsg2ESServer(conn, repWiIds)
         End If
@@ -1903,7 +1904,7 @@ lblEnd:
         End If
         Dim theLink As ESRtFldLink
         theLink = theRtf.FldLinks.Item(0)
-        If theRtf.LinkType = ES.Data.Models.Enum_LinkType.HaveRowAndColToWb Then
+        If theRtf.LinkType = Enum_LinkType.HaveRowAndColToWb Then
 
             If Not getLinkWbIdHaveRowAndColToWbWhere(theRt, theRtf, r, c, theLink) Then
 
@@ -1995,7 +1996,7 @@ lblEnd:
                     If CInt(theLink.LinkEditMode) < 2 Then
                         vals(3, nLastPos) = 1
                         vals(4, nLastPos) = 0
-                    ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen Then
+                    ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen Then
                         vals(3, nLastPos) = 1
                         vals(4, nLastPos) = 1
                     Else
@@ -2008,7 +2009,7 @@ lblEnd:
 
         Next
 
-        If theRtf.LinkType = ES.Data.Models.Enum_LinkType.HaveAutoIdJoinRtIdToRt_AutoId Then
+        If theRtf.LinkType = Enum_LinkType.HaveAutoIdJoinRtIdToRt_AutoId Then
             openUrl = theLink.LinkToUrl
             If nLastPos >= 0 Then
                 ' A query start is added only when there are values and the URL has none yet.
@@ -2051,23 +2052,23 @@ lblEnd:
             ' Opening an existing case needs query rights only when CheckAuth is set. Paths that
             ' may create a case need ReadRuleOp. Other modes first try CanHaveReadOp, and in that
             ' group an existing case (bExist) is always readable.
-            If theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Open OrElse (theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId <> "") Then
+            If theLink.LinkEditMode = CESEnum_linkOpenType.Open OrElse (theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId <> "") Then
                 If theLink.CheckAuth Then
-                    If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_TmpAcl.QryOnly) Then
+                    If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.QryOnly) Then
                         m_err.SetError(rm.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69384)))
                         Return Nothing
                     End If
                 End If
                 allowedToRead = True
-            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.TxzList OrElse (theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Create AndAlso linkRcId = "") OrElse (theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId = "") Then
-                If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_TmpAcl.ReadRuleOp) Then
+            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.TxzList OrElse (theLink.LinkEditMode = CESEnum_linkOpenType.editOrCreate AndAlso linkRcId = "") OrElse (theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen AndAlso linkRcId = "") Then
+                If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.ReadRuleOp) Then
                     m_err.SetError(rm.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69398)))
                     Return Nothing
                 End If
             Else
-                If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_TmpAcl.CanHaveReadOp) Then
+                If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.CanHaveReadOp) Then
                     If theLink.CheckAuth Then
-                        If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, ES.Data.Models.Enum_TmpAcl.QryOnly) Then
+                        If Not esm.GetTmpAcl_withUser(toRtId, thisConn.m_stateForEsCore3.loginInfo.userId, Enum_TmpAcl.QryOnly) Then
                             m_err.SetError(rm.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69412)))
                             Return Nothing
                         End If
@@ -2082,20 +2083,20 @@ lblEnd:
             ' This session flag is set for every non-AutoId link before its URL is built.
             session(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69426)) = True
             withRowColInLinks = False
-            If theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Open Then
+            If theLink.LinkEditMode = CESEnum_linkOpenType.Open Then
                 openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69442), toRtId, linkRcId)
-            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.DlgViewList Then
+            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.DlgViewList Then
                 If allowedToRead Then
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69538), toRtId, linkRcId)
                 Else
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69634), toRtId, linkRcId)
                 End If
 
-            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.TxzList Then
+            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.TxzList Then
                 withRowColInLinks = getWithRowColInLinks(vals)
 
                 openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69700), toRtId, IIf(withRowColInLinks, 1, 0))
-            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.Create Then
+            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.editOrCreate Then
                 If linkRcId <> "" Then
                     If allowedToRead Then
                         openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69770), toRtId, linkRcId)
@@ -2107,7 +2108,7 @@ lblEnd:
 
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69932), toRtId, IIf(withRowColInLinks, 1, 0))
                 End If
-            ElseIf theLink.LinkEditMode = ES.Data.Models.CESEnum_linkOpenType.CreateOrOpen Then
+            ElseIf theLink.LinkEditMode = CESEnum_linkOpenType.CreateOrOpen Then
                 If allowedToRead Then
                     openUrl = String.Format(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70002), toRtId, linkRcId)
                 Else
@@ -2119,7 +2120,7 @@ lblEnd:
 
         End If
         ' Every non-AutoId URL gets the same fixed suffix.
-        If theRtf.LinkType <> ES.Data.Models.Enum_LinkType.HaveAutoIdJoinRtIdToRt_AutoId Then
+        If theRtf.LinkType <> Enum_LinkType.HaveAutoIdJoinRtIdToRt_AutoId Then
             openUrl &= UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70168)
         End If
         Dim oRes As New DataOpenLinkToMb
@@ -2181,8 +2182,8 @@ lblEnd:
         repVar = custVar.getRepVar(rowSpec)
         bWithNull = theRt.Style <> CESEnum_TabStyle.Direct
         beginPnt = New xlRng
-        beginPnt.Tv9JPRD5Xc(r, c, r, c, theRt.SheetId)
-        rules.o8Bco8ScRv(repVar, theRt.Id, bWithNull, beginPnt, True)
+        beginPnt.setRng(r, c, r, c, theRt.SheetId)
+        rules.Rule_GetRepVar(repVar, theRt.Id, bWithNull, beginPnt, True)
         Dim rs As CLDBCommon.IESRecordset = custVar.ApplySimple(rowSpec, 0, 1, "", "", "", "", Nothing)
         If custVar.ErrNumber <> 0 Then
             m_err.SetError(rm.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70228)))
@@ -2245,7 +2246,7 @@ lblEnd:
     ''' NullReferenceException. A missing field node returns the VariantType.Empty enum value, not
     ''' Nothing.
     ''' </summary>
-    Public Function GetVal(thisBookData As BookData, ByRef f As ESRtField, style As ES.Data.Models.CESEnum_TabStyle, r As Long, c As Long) As Object
+    Public Function GetVal(thisBookData As BookData, ByRef f As ESRtField, style As CESEnum_TabStyle, r As Long, c As Long) As Object
         Dim style2 As String
 
         Dim jx As Integer
@@ -2264,15 +2265,15 @@ lblEnd:
         ' Direct fields take both row and column from the node. Tc keeps the caller's row and
         ' takes the node's column; Br does the reverse. Ex decides by the node's style attribute,
         ' treating 1 like Tc and 2 like Br.
-        If style = ES.Data.Models.CESEnum_TabStyle.Direct Then
+        If style = CESEnum_TabStyle.Direct Then
             zixRnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70308)))
             zsCnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70316)))
 
-        ElseIf style = ES.Data.Models.CESEnum_TabStyle.Tc Then
+        ElseIf style = CESEnum_TabStyle.Tc Then
             zsCnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70324)))
-        ElseIf style = ES.Data.Models.CESEnum_TabStyle.Br Then
+        ElseIf style = CESEnum_TabStyle.Br Then
             zixRnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70332)))
-        ElseIf style = ES.Data.Models.CESEnum_TabStyle.Ex Then
+        ElseIf style = CESEnum_TabStyle.Ex Then
             style2 = tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70340))
             If style2 = 1 Then
                 zsCnIn = CLng(tmpNode.GetAttribute(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(70348)))

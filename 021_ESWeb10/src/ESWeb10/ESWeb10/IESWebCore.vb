@@ -5,13 +5,14 @@ Imports ESMbCore
 Imports ESWeb10.CLCaseInf
 Imports ESCal3.CESEnum
 Imports ESBP10
+Imports GardaLia
 
 Namespace ESWeb10.ESWeb10
 Public Class IESWebCore
     Private Shared instance As IESWebCore
 
-    Private m_err As New CesError
-    Public ReadOnly Property err As ICesError
+    Private m_err As New ESDm.CesError
+    Public ReadOnly Property err As ESDm.ICesError
         Get
             Return m_err
         End Get

@@ -18,12 +18,12 @@ Public Class IEsWebPushResult
     Private mbTables As Object
     Private xlTables As xlTables
 
-    Public Sub Init(mbTables As ESMbTables20, xlTables As xlTables) Implements IPushResult.Init
+    Public Sub Init(mbTables As ESMbTables20, xlTables As xlTables)
         Me.mbTables = mbTables
         Me.xlTables = xlTables
     End Sub
 
-    Public Sub Init(mbTables As EsMbTables, xlTables As xlTables) Implements IPushResult.Init
+    Public Sub Init(mbTables As EsMbTables, xlTables As xlTables)
         Me.mbTables = mbTables
         Me.xlTables = xlTables
     End Sub
@@ -102,7 +102,7 @@ Public Class IEsWebPushResult
 
     Private Function GetTable(sh As Integer, fId As Integer) As xlTable
         '尽量使用相对引用和相对NR，这里不用查数据库。因为在工作表中，相对引用的sh不再是sId，而是真实的sId（这个时候这个表不再是虚表，不能用虚表来找出路径）
-        Dim t As xlTable = xlTables.item(xlTable.GetKeyOfTable(sh))
+        Dim t As xlTable = xlTables.item(xlTable.MakeLocalName(sh))
         If t IsNot Nothing Then
             Return t
         End If
@@ -128,7 +128,7 @@ Public Class IEsWebPushResult
                 ' With no match the key stays "", so the lookup below repeats the plain key.
                 GoTo END_OF_SUB_STYLE_SEARCH
 FOUND_SUB_STYLE:
-                Select Case xlTables.item(i).Style()
+                Select Case xlTables.item(i).Style
                     Case CESEnum_TabStyle.Table_Style_Row
                         key = "-dr"
                     Case CESEnum_TabStyle.Table_Style_Col
@@ -138,7 +138,7 @@ FOUND_SUB_STYLE:
                 End Select
 
 END_OF_SUB_STYLE_SEARCH:
-                t = xlTables.item(xlTable.GetKeyOfTable(sh) & key)
+                t = xlTables.item(xlTable.MakeLocalName(sh) & key)
             End If
         End If
         Return t

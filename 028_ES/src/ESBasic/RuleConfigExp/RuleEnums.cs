@@ -57,6 +57,9 @@ namespace ESBasic.RuleConfigExp
         LinkSpecSvsRtTable = eLinkOptionalRt,
         None = enolink,
         NotLink = enolink,
+        // EsFuncBook.OpenLink's spellings.
+        HaveAutoIdJoinRtIdToRt_AutoId = eLinkToURL,
+        HaveRowAndColToWb = eLinkOptionalRt,
     }
 
     public enum Enum_ListApplyTo
@@ -243,6 +246,12 @@ namespace ESBasic.RuleConfigExp
         WorkFlow,
         PrintStyle,
         Default,
+        // ESMbTmp20's page with no form items.
+        None,
+        // EsFuncBook.Open's spellings.
+        预览 = Readonly,
+        单表单新建 = FillRc,
+        独立表查询 = Default,
     }
 
     /// <summary>
@@ -278,6 +287,10 @@ namespace ESBasic.RuleConfigExp
         esCanApply = eAciC,
         esCanRead = eAciR,
         viewer = eAciR,
+        // EsFuncBook.OpenLink's spellings.
+        QryOnly = eAciR,
+        ReadRuleOp = eAciC,
+        CanHaveReadOp = eAciU,
     }
 
     public enum Enum_TransType
@@ -302,6 +315,8 @@ namespace ESBasic.RuleConfigExp
         eRecTmpLink,
         eRecQryOpen,
         eRecAppDesign,
+        // EsFuncBook.NewCase's spelling.
+        Car = eRecTmpOpen,
     }
 
     public enum Enum_esExpUseFor
@@ -364,6 +379,9 @@ namespace ESBasic.RuleConfigExp
         esRuleUsePreSave = eFill_PreSave_upd,
         nonNewBook = eFill_Upd,
         tmpSaveBook = eFill_Upd_tempSaveed,
+        // EsFuncBook's spellings.
+        新建 = eFill_New,
+        修改 = eFill_Upd,
     }
 
     /// <summary>
