@@ -1,5 +1,6 @@
-' The res properties the pages read whose resource strings stand in the hidden parts of res (left out):
-' each looks its own name up, as the generated accessor's other members do.
+' The res properties the pages read (the login's log line among them) whose accessors in 021's res pieces read their
+' key through an absent decoder (those copies stand under DUPLICATE_COPY): each looks its own name up, as the
+' generated accessor's other members do.
 Namespace ESWeb10.Resources
     Partial Public Class res
         Public Shared ReadOnly Property S00090() As String
