@@ -40,6 +40,8 @@ public class ESAFPlan : BOItem
     /// 创建者Id
     /// </summary>
     public int CreatorId = 0;
+    /// <summary>The application the plan belongs to (the web pages keep plans in ESSystem by application).</summary>
+    public int AppId = 0;
     /// <summary>
     /// 创建者名称
     /// </summary>
@@ -100,6 +102,7 @@ public class ESAFPlanRepo : ESAutoTaskRepo
         AddFldInSub("ES_AFPlan", "UserIds", ESDataTypes.Text, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 500, false, CESEnum_SysId.none);
         AddFldInSub("ES_AFPlan", "FillType", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none);
         AddFldInSub("ES_AFPlan", "TempSave", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none);
+        AddFldInSub("ES_AFPlan", "AppId", ESDataTypes.Int, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none);
         AddFk("ES_AFPlan", "TaskId", "TaskId", Enum_DelAction.cascade, Enum_DelAction.none);
     }
 
@@ -117,6 +120,7 @@ public class ESAFPlanRepo : ESAutoTaskRepo
         plan.UserId = tab.GetFldValue<int>("UserId", index);
         plan.RtIds = tab.GetFldValue<string>("RtIds", index);
         plan.CreatorId = tab.GetFldValue<int>("CreatorId", index);
+        plan.AppId = tab.GetFldValue<int>("AppId", index);
         plan.Type = tab.GetFldValue<int>("Type", index);
         // The flags are stored as ints. Only 1 reads as true here, while Enable below treats any
         // nonzero value as true.
@@ -212,6 +216,7 @@ public class ESAFPlanRepo : ESAutoTaskRepo
         tab.SetFldValue("RtNames", plan.RtNames, index, false, null, Enum_FldValueState.normal);
 
         tab.SetFldValue("CreatorId", plan.CreatorId, index, false, null, Enum_FldValueState.normal);
+        tab.SetFldValue("AppId", plan.AppId, index, false, null, Enum_FldValueState.normal);
         tab.SetFldValue("Type", plan.Type, index, false, null, Enum_FldValueState.normal);
 
         tab.SetFldValue("ValidNotNull", plan.ValidNotNull ? 1 : 0, index, false, null, Enum_FldValueState.normal);
@@ -454,6 +459,17 @@ public class ESAFPlanRepo : ESAutoTaskRepo
             SetErr(ex);
             return false;
         }
+    }
+
+    /// <summary>The plans that user userId keeps for application appId, as the web's SetESAFPlan saves them (0: any).</summary>
+    public ESAFPlans GetListPlan(int appId, int userId, int type)
+    {
+        BOTable tab = SubTable("ES_AFPlan");
+        if (appId != 0)
+            tab.SetFilter("AppId", appId);
+        if (userId != 0)
+            tab.SetFilter("UserId", userId);
+        return GetListPlan(0, type);
     }
 
     /// <summary>

@@ -39,6 +39,12 @@ Public Class PageHost
         users.Connect(st, "", "")
         Dim u As ESUser = users.GetOne(userId, Nothing, True, False, True, False, Nothing)
         If u Is Nothing Then Throw New InvalidOperationException(users.ErrDescription)
+        Dim sys As CESTypeConnState = st
+        sys.db = "ESSystem"
+        Dim ps As New cESParams()
+        ps.SetText(0, "Db", db)
+        Dim app As IESRecordset = DBHelper.CreateDba(sys).ExecQuery("select AppId from ES_Application where Db = ?", ps)
+        st.loginInfo.appId = app.get_fieldsInt(0, 0)
         st.loginInfo.userId = u.Id
         st.loginInfo.userLogin = u.Login
         st.loginInfo.userName = u.Name
@@ -60,11 +66,12 @@ Public Class PageHost
     End Sub
 
     ''' <summary>Opens a page (path and query from the web root) in the session, posting form (url-encoded) if given;
-    ''' returns the status code, a new line and the page, or the exception that the page raised.</summary>
-    Public Function Open(url As String, Optional form As String = Nothing) As String
+    ''' returns the status code, a new line and the page, or the exception that the page raised. An xhr call carries the
+    ''' xh-id header that the pages' scripts send and their answers echo.</summary>
+    Public Function Open(url As String, Optional form As String = Nothing, Optional xhr As Boolean = False) As String
         Dim parts() As String = url.Split({"?"c}, 2)
         Dim output As New StringWriter()
-        Dim ctx As HttpContext = Context(parts(0), If(parts.Length > 1, parts(1), ""), form, output)
+        Dim ctx As HttpContext = Context(parts(0), If(parts.Length > 1, parts(1), ""), form, output, xhr)
         Try
             Dim page As IHttpHandler = UI.PageParser.GetCompiledPageInstance("~/" & parts(0), HttpRuntime.AppDomainAppPath & parts(0), ctx)
             ctx.Handler = page
@@ -83,8 +90,8 @@ Public Class PageHost
         Return If(m_session(key), "").ToString()
     End Function
 
-    Private Function Context(page As String, query As String, form As String, output As TextWriter) As HttpContext
-        Dim ctx As New HttpContext(New Request(page, query, form, output))
+    Private Function Context(page As String, query As String, form As String, output As TextWriter, Optional xhr As Boolean = False) As HttpContext
+        Dim ctx As New HttpContext(New Request(page, query, form, output, xhr))
         SessionStateUtility.AddHttpSessionStateToContext(ctx, m_session)
         HttpContext.Current = ctx
         Return ctx
@@ -94,11 +101,21 @@ Public Class PageHost
     Private Class Request
         Inherits SimpleWorkerRequest
         Private ReadOnly m_form As Byte()
+        Private ReadOnly m_xhr As Boolean
 
-        Public Sub New(page As String, query As String, form As String, output As TextWriter)
+        Public Sub New(page As String, query As String, form As String, output As TextWriter, xhr As Boolean)
             MyBase.New(page, query, output)
             If form IsNot Nothing Then m_form = Encoding.UTF8.GetBytes(form)
+            m_xhr = xhr
         End Sub
+
+        Public Overrides Function GetUnknownRequestHeaders() As String()()
+            Return If(m_xhr, {New String() {"xh-id", "1"}}, Nothing)
+        End Function
+
+        Public Overrides Function GetUnknownRequestHeader(name As String) As String
+            Return If(m_xhr AndAlso name = "xh-id", "1", Nothing)
+        End Function
 
         Public Overrides Function GetHttpVerbName() As String
             Return If(m_form Is Nothing, "GET", "POST")

@@ -88,6 +88,7 @@ create table if not exists ES_AFPlan (
     UserIds text,
     FillType int,
     TempSave int,
+    AppId int,
     primary key (TaskId)
 )
 ;

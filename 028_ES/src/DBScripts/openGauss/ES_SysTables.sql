@@ -65,6 +65,22 @@ create table if not exists ES_AutoTask (
     primary key (TaskId)
 )
 ;
+-- The auto-fill plans that the web pages (autoTasks, SetESAFPlan) keep here by application (ESAFPlanRepo's ES_AFPlan).
+create table if not exists ES_AFPlan (
+    TaskId int,
+    UserId int,
+    RtIds text,
+    RtNames text,
+    CreatorId int,
+    Type int,
+    ValidNotNull int,
+    UserIds text,
+    FillType int,
+    TempSave int,
+    AppId int,
+    primary key (TaskId)
+)
+;
 create table if not exists ES_BKPlan (
     TaskId int,
     Path varchar(500),
