@@ -63,6 +63,9 @@ namespace ESBasic.RuleConfigExp
         LinkSpecSvsRtTable = eLinkOptionalRt,
         None = enolink,
         NotLink = enolink,
+        // EsFuncBook.OpenLink's spellings.
+        HaveAutoIdJoinRtIdToRt_AutoId = eLinkToURL,
+        HaveRowAndColToWb = eLinkOptionalRt,
     }
 
     public enum Enum_ListApplyTo
@@ -259,6 +262,12 @@ namespace ESBasic.RuleConfigExp
         WorkFlow,
         PrintStyle,
         Default,
+        // ESMbTmp20's page with no form items.
+        None,
+        // EsFuncBook.Open's spellings.
+        预览 = Readonly,
+        单表单新建 = FillRc,
+        独立表查询 = Default,
     }
 
     /// <summary>
@@ -294,6 +303,10 @@ namespace ESBasic.RuleConfigExp
         esCanApply = eAciC,
         esCanRead = eAciR,
         viewer = eAciR,
+        // EsFuncBook.OpenLink's spellings.
+        QryOnly = eAciR,
+        ReadRuleOp = eAciC,
+        CanHaveReadOp = eAciU,
     }
 
     public enum Enum_TransType
@@ -318,6 +331,8 @@ namespace ESBasic.RuleConfigExp
         eRecTmpLink,
         eRecQryOpen,
         eRecAppDesign,
+        // EsFuncBook.NewCase's spelling.
+        Car = eRecTmpOpen,
     }
 
     public enum Enum_esExpUseFor
@@ -384,6 +399,9 @@ namespace ESBasic.RuleConfigExp
         esRuleUsePreSave = eFill_PreSave_upd,
         nonNewBook = eFill_Upd,
         tmpSaveBook = eFill_Upd_tempSaveed,
+        // EsFuncBook's spellings.
+        新建 = eFill_New,
+        修改 = eFill_Upd,
     }
 
     /// <summary>
