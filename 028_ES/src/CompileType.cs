@@ -133,6 +133,11 @@ public enum CESEnum_BaseType : int {
     esBaseTypeLink = 7,
     esBaseTypeNText = 8,
     esBaseTypeFpTmp = 11,
+    // BaseBook.15's spellings.
+    xlcConst = esBaseTypeNum,
+    xlcDate = esBaseTypeDate,
+    xlcRef = esBaseTypePic,
+    xlcLink = esBaseTypeLink,
     Attachment = esBaseTypeLink,
     AutoIncrement = esBaseTypeNum,
     Cs_BaseType_Files = esBaseTypeLink,
@@ -1225,6 +1230,10 @@ public enum CESEnum_TabStyle : int {
     Table_Style_Row = byRow,
     Table_Style_Col = byCol,
     Table_Style_Dic = cross,
+    // BaseBook.15's spellings.
+    RowTab = byRow,
+    ColTab = byCol,
+    CellTab = simple,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
@@ -1241,6 +1250,9 @@ public enum CESEnum_TimeFmt : int {
     onlyDate = pureDate,
     onlyTime = pureTime,
     tfDefault = DateOrTime,
+    // BaseBook.15's spelling.
+    Format_0 = DateOrTime,
+    Format_2 = pureTime,
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_TimeUnit : int {

@@ -16,9 +16,12 @@ Imports ESCommon10
 Namespace ESWeb10
 Namespace ESWeb10
 Partial Public Class BaseBook
+#If DUPLICATE_COPY Then ' the other half of the class holds the built copy
     Public moTsNode As Xml.XmlElement
+#End If
     Private moXLTables As xlTables
 
+#If DUPLICATE_COPY Then ' GardaLia's BaseBook.vb holds the built copy (the fuller)
     ''' <summary>
     ''' 删除范围及其数据
     ''' </summary>
@@ -157,6 +160,7 @@ Partial Public Class BaseBook
             End If
         End Try
     End Sub
+#End If
 
 End Class
 End Namespace

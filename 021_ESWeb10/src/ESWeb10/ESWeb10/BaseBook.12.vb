@@ -54,7 +54,7 @@ Partial Public Class BaseBook
         Dim errorInfo As Hashtable
 
         text = ""
-        value = Me.S5iSw6wBIg(sheets(sheetIndex)(row), sheets(sheetIndex), row, col, cellFormat)
+        value = Me.getValFmArrv(sheets(sheetIndex)(row), sheets(sheetIndex), row, col, cellFormat)
 
         ' A Nothing value gives an empty string.
         If Not value Is Nothing Then text = value.ToString
@@ -230,6 +230,7 @@ Partial Public Class BaseBook
 
     End Sub
 
+#If DUPLICATE_COPY Then ' 011's BaseBook.10.vb holds the built copy
     Public Sub GetAutoPostbackCells()
 
         ' The dictionary is cleared first, so repeated calls do not keep cells from an earlier
@@ -244,6 +245,7 @@ Partial Public Class BaseBook
         InitTriggerEncodePostback()
 
     End Sub
+#End If
 
     Private Sub SetAutoPostbackValues()
 
@@ -330,7 +332,7 @@ Partial Public Class BaseBook
                                 For row = rowStart To rowEnd
                                     For col = colStart To colEnd
                                         ' Flag 1 marks cells inside format ranges.
-                                        T0plNC87tC(sheetId, row, col, 1)
+                                        pushInHashTable(sheetId, row, col, 1)
                                     Next
                                 Next
                             Next
@@ -351,7 +353,7 @@ Partial Public Class BaseBook
 
                     For row = rowStart To rowEnd
                         For col = colStart To colEnd
-                            T0plNC87tC(sheetId, row, col, 1)
+                            pushInHashTable(sheetId, row, col, 1)
                         Next
                     Next
                 End If
@@ -383,7 +385,7 @@ Partial Public Class BaseBook
                         For row = .rng.r1 To .rng.r2
                             For col = .rng.c1 To .rng.c2
                                 ' Flag 32 marks every cell of a field that has a TriggerAutoId.
-                                T0plNC87tC(sheetId, row, col, 32)
+                                pushInHashTable(sheetId, row, col, 32)
                             Next
                         Next
                     End If
@@ -412,7 +414,7 @@ Partial Public Class BaseBook
                         For row = .rng.r1 To .rng.r2
                             For col = .rng.c1 To .rng.c2
                                 ' Flag 64 marks every cell of a field that has a TriggerEncode.
-                                T0plNC87tC(sheetId, row, col, 64)
+                                pushInHashTable(sheetId, row, col, 64)
 
                             Next
                         Next

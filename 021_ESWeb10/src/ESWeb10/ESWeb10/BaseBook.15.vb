@@ -13,7 +13,9 @@ Namespace ESWeb10.ESWeb10
     Partial Public Class BaseBook
 
 
+#If DUPLICATE_COPY Then ' the book's error is m_err (011's BaseBook.vb)
         Private DhDSLOYbDl As ErrInfo
+#End If
 
 
         ''' <summary>
@@ -60,10 +62,10 @@ Namespace ESWeb10.ESWeb10
 
             Dim localTName As String = c.LocalName
             ps = New CLDBCommon.cESParams
-            ps.SetText(0, cfI84dsoo5(44804), sgWSKCfx6A.kk, False, False)
+            ps.SetText(0, cfI84dsoo5(44804), thisBook.kk, False, False)
             ' The book's old rows are removed even when nothing new gets inserted, so a save with
             ' no data leaves this table empty for the book.
-            Y2SSopIHnn.DeleteTable(localTName, ps, , , Nothing)
+            m_oDba.DeleteTable(localTName, ps, , , Nothing)
             fldValue = Nothing
 
             Dim drecs As CLDBCommon.cESParams
@@ -81,11 +83,11 @@ Namespace ESWeb10.ESWeb10
 
 
             If fldCount > 0 Then
-                Y2SSopIHnn.InsertTable(localTName, drecs, , , Nothing)
+                m_oDba.InsertTable(localTName, drecs, , , Nothing)
             End If
 
-            Dim sSQL As String = cfI84dsoo5(44812) & localTName & cfI84dsoo5(44894) & sgWSKCfx6A.kk & cfI84dsoo5(44920)
-            Using frs As CLDBCommon.IESRecordset = Y2SSopIHnn.ExecQuery(sSQL, Nothing)
+            Dim sSQL As String = cfI84dsoo5(44812) & localTName & cfI84dsoo5(44894) & thisBook.kk & cfI84dsoo5(44920)
+            Using frs As CLDBCommon.IESRecordset = m_oDba.ExecQuery(sSQL, Nothing)
                 ' MaxRn is only ever raised by the query result, never lowered.
                 If (frs.fields(0) > c.MaxRn) Then
                     c.MaxRn = frs.fields(0)
@@ -96,9 +98,9 @@ Namespace ESWeb10.ESWeb10
 loExit:
             Return SaveTableToDb
 errH:
-            ' The error goes into DhDSLOYbDl and the function returns False, because the result is
+            ' The error goes into m_err and the function returns False, because the result is
             ' only set to True on success.
-            q95SIVDCjU(DhDSLOYbDl, CStr(Err.Number), Err.Description, cfI84dsoo5(44928))
+            assignErr(m_err, CStr(Err.Number), Err.Description, cfI84dsoo5(44928))
             Resume loExit
 
         End Function
@@ -107,9 +109,9 @@ errH:
             Dim drecs As CLDBCommon.cESParams
             Dim frs As CLDBCommon.IESRecordset
             Dim sSQL As String
-            sSQL = cfI84dsoo5(44962) & sgWSKCfx6A.RtId & cfI84dsoo5(45046) & CStr(CESEnum_BaseType.xlcRef) & cfI84dsoo5(45082) & CStr(CESEnum_BaseType.xlcLink) & cfI84dsoo5(45112)
+            sSQL = cfI84dsoo5(44962) & thisBook.RtId & cfI84dsoo5(45046) & CStr(CESEnum_BaseType.xlcRef) & cfI84dsoo5(45082) & CStr(CESEnum_BaseType.xlcLink) & cfI84dsoo5(45112)
             drecs = New CLDBCommon.cESParams
-            frs = Y2SSopIHnn.ExecQuery(sSQL, drecs)
+            frs = m_oDba.ExecQuery(sSQL, drecs)
             Using frs
                 ' Exit Sub inside Using still disposes the recordset.
                 If frs.eof Then Exit Sub
@@ -119,12 +121,12 @@ errH:
                     Dim tb As xlTable
                     Dim sTable As String
                     FldId = CInt(frs.fields(0))
-                    fld = y3ASUkfBhP.GetFld(FldId)
+                    fld = m_oTabs.GetFld(FldId)
                     tb = fld.Parent
                     ' Reference fields and link fields are written to different tables.
                     sTable = CStr(IIf(fld.BaseType = CESEnum_BaseType.xlcRef, cfI84dsoo5(45120), cfI84dsoo5(45140)))
-                    sSQL = cfI84dsoo5(45162) & sTable & cfI84dsoo5(45190) & sgWSKCfx6A.kk & cfI84dsoo5(45216) & fld.fldId & cfI84dsoo5(45246) & fld.LocalName & cfI84dsoo5(45302) & tb.LocalName & cfI84dsoo5(45318) & sgWSKCfx6A.kk & cfI84dsoo5(45344)
-                    Y2SSopIHnn.ExecSql(sSQL, drecs, , , Nothing)
+                    sSQL = cfI84dsoo5(45162) & sTable & cfI84dsoo5(45190) & thisBook.kk & cfI84dsoo5(45216) & fld.fldId & cfI84dsoo5(45246) & fld.LocalName & cfI84dsoo5(45302) & tb.LocalName & cfI84dsoo5(45318) & thisBook.kk & cfI84dsoo5(45344)
+                    m_oDba.ExecSql(sSQL, drecs, , , Nothing)
                     frs.MoveNext()
                 End While
             End Using
@@ -134,7 +136,7 @@ errH:
                                    , ByVal bOutRangeOnly As Boolean _
                                    , ByRef prng As xlRng) As xlRng
             Dim tabstyle As CESEnum_TabStyle
-            Dim myRng As xlRng = c.rng.jSkJGJgKZA()
+            Dim myRng As xlRng = c.rng.clone()
             tabstyle = CType(CInt(CallByName(c.Parent, cfI84dsoo5(45354), CallType.Get)), CESEnum_TabStyle)
             ' Without clipping, prng is never read, so it may be Nothing.
             If bOutRangeOnly = False Then Return myRng
@@ -200,7 +202,7 @@ errH:
                 fldRows &= CStr(fld.rng.r1)
                 fldCols &= CStr(fld.rng.c1)
                 fldNames &= fld.LocalName
-                fldTypes &= CStr(uaES18IDXV(fld.BaseType))
+                fldTypes &= CStr(dbType_(fld.BaseType))
             Next
             ' Local names must not contain a comma, because the joined lists are split on commas.
             aryBaseType = fldBaseTypes.Split(","c)
@@ -277,7 +279,7 @@ errH:
                 ' has data.
                 If Not bb Then
                     '將這筆資料寫入rs
-                    rs.SetText(0, cfI84dsoo5(45410), sgWSKCfx6A.kk, False, False)
+                    rs.SetText(0, cfI84dsoo5(45410), thisBook.kk, False, False)
                     ' Skipped empty records leave gaps in the sequence numbers instead of
                     ' renumbering.
                     rs.SetInt(1, cfI84dsoo5(45418), rowStartIndex + jj)
@@ -294,7 +296,7 @@ errH:
             ' the key.
             If iCount = 1 Then
                 If bNoDataInsertBlank Then
-                    rs.SetText(0, cfI84dsoo5(45426), sgWSKCfx6A.kk, False, False)
+                    rs.SetText(0, cfI84dsoo5(45426), thisBook.kk, False, False)
                     iCount = iCount + 1
                 End If
             End If
@@ -363,10 +365,10 @@ errH:
             Dim fldType As CESEnum_BaseType
 
             Dim esdataType As CLDBCommon.ESDataTypes
-            Dim cellRange As xlRng = fld.rng.jSkJGJgKZA()
+            Dim cellRange As xlRng = fld.rng.clone()
 
             fldType = fld.BaseType
-            esdataType = uaES18IDXV(fld.BaseType)
+            esdataType = dbType_(fld.BaseType)
             ' xlen counts rows and ylen counts columns.
             Dim xlen As Integer = cellRange.r2 - cellRange.r1 + 1
             Dim ylen As Integer = cellRange.c2 - cellRange.c1 + 1
@@ -385,7 +387,7 @@ errH:
                     ' bfixTime is False here, so a numeric zero counts as data in cell tables.
                     FormatValue(fldValue, fldType, bOk, False, CESEnum_TimeFmt.Format_0)
                     If Not bOk Then
-                        drecs.SetText(0, cfI84dsoo5(45520), sgWSKCfx6A.kk, False, False)
+                        drecs.SetText(0, cfI84dsoo5(45520), thisBook.kk, False, False)
                         ' Positions are 1-based within the field's range; for example, the cell at
                         ' r1 + 2 is stored as row 3.
                         drecs.SetInt(1, cfI84dsoo5(45528), r)
@@ -398,7 +400,7 @@ errH:
             Next
             If iCount = 1 Then
                 If bNoDataInsertBlank Then
-                    drecs.SetText(0, cfI84dsoo5(45544), sgWSKCfx6A.kk, False, False)
+                    drecs.SetText(0, cfI84dsoo5(45544), thisBook.kk, False, False)
                     ' A blank record is placed at position 1,1.
                     drecs.SetInt(1, cfI84dsoo5(45552), 1)
                     drecs.SetInt(2, cfI84dsoo5(45560), 1)
