@@ -510,20 +510,28 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
-    /// The web API's choice of a completion task: the names of the tasks of the workflow of rtId (those not
-    /// deleted), joined by ","; pId gets the workflow's process.
+    /// The tasks of the workflow of rtId (those not deleted): each one's name, which the web API looks a completion task
+    /// up in, and an "ACT:TId:TName" entry for each task a user deals (normal, start and countersign tasks), which the
+    /// initial-data page offers; joined by ",". dealt gets the number of the workflow's work items that have been dealt.
     /// </summary>
-    public string GetWfTasks(string rtId, ref int pId)
+    public string GetWfTasks(string rtId, ref int dealt)
     {
+        ClearErr();
         cESParams where = new cESParams();
         where.SetText(0, "RtId", rtId);
         string result = "";
         foreach (cWfTask t in ReadTasks(where))
         {
-            pId = t.PId;
-            if (!t.IfDel)
-                Pubfunc.f_appItemToList(t.TName, ref result, ",");
+            if (t.IfDel) continue;
+            Pubfunc.f_appItemToList(t.TName, ref result, ",");
+            if (t.TType == CESEnum_wfTaskType.normalTask || t.TType == CESEnum_wfTaskType.startTask || t.TType == CESEnum_wfTaskType.JointTask)
+                Pubfunc.f_appItemToList("ACT:" + t.TId + ":" + t.TName, ref result, ",");
         }
+        cESParams ps = new cESParams();
+        ps.SetInt(0, "State", (int)CESEnum_wiState.wiState_Com);
+        ps.SetText(1, "RtId", rtId);
+        IESRecordset rs = m_oDba.ExecQuery("select count(*) from ES_WorkItem w, ES_WfTask t where w.TId = t.TId and w.State = ? and t.RtId = ?", ps);
+        dealt = rs != null && !rs.eof ? Convert.ToInt32(rs.get_fields(0)) : 0;
         return result;
     }
 

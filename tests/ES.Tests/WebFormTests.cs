@@ -8,7 +8,7 @@ namespace ES_Tests
 {
     /// <summary>
     /// What the web's forms read of a template's workflow and a case's prints: the steps of the workflow (the web
-    /// API's choice of a completion step), and the print log of a case.
+    /// API's choice of a completion step, the initial-data page's steps), and the print log of a case.
     /// </summary>
     [Collection("ES database")]
     public class WebFormTests
@@ -25,18 +25,20 @@ namespace ES_Tests
         {
             IDBAccessor dba = db.Dba();
             string rtId = db.Unique("rt");
-            DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Review");
-            DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Approve");
+            int review = DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Review");
+            int approve = DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Approve");
             DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.normalTask, "Old", true);
+            DesignerTests.AddTask(dba, rtId, 0, CESEnum_wfTaskType.TermTask, "Close");
             DesignerTests.AddTask(dba, db.Unique("rt"), 0, CESEnum_wfTaskType.normalTask, "Elsewhere");
             dba.CommitTrans();
 
             cWorkflowRepo repo = new cWorkflowRepo();
             repo.Connect(db.Dba());
-            int pId = -1;
-            string tasks = repo.GetWfTasks(rtId, ref pId);
-            Assert.Equal(new[] { "Approve", "Review" }, tasks.Split(',').OrderBy(t => t));
-            Assert.Equal(0, pId);
+            int dealt = -1;
+            string tasks = repo.GetWfTasks(rtId, ref dealt);
+            Assert.Equal(new[] { "ACT:" + approve + ":Approve", "ACT:" + review + ":Review", "Approve", "Close", "Review" },
+                tasks.Split(',').OrderBy(t => t, StringComparer.Ordinal));
+            Assert.Equal(0, dealt);
         }
 
         [Fact]

@@ -6,6 +6,8 @@ using System.Net.Http;
 using System.Security.Cryptography;
 using System.Text;
 using CLDBCommon;
+using CommonLib;
+using ES_Pub_Functions;
 using ES_Tests;
 using Lorsario.Zenvaro.Core;
 using Newtonsoft.Json;
@@ -71,6 +73,50 @@ namespace EsWeb.Tests
             Assert.True(rr.Add(ref table, true), rr.ErrDescription);
             Exec(Dba(), "update ES_WebApiSetting set AllowObjIds = AllowObjIds || '," + t.ObjId + "'");
             return t;
+        }
+
+        /// <summary>
+        /// A template of user u with a workflow of one start task, and its process started for a new case as cESM.StartCase
+        /// starts it (cProcInstRepo.Start, on the template copied into the session's local database): the first work item
+        /// is open on u's list. Its id; rcId gets the case's id.
+        /// </summary>
+        public string StartProcess(ESUser u, out cTmp t, out string rcId)
+        {
+            ESRtTable table = null;
+            t = NewTemplate(As(u), ref table);
+            IDBAccessor dba = Dba();
+            int pId = DBHelper.GetSysId(dba, CESEnum_SysId.SysIdPid);
+            var v = new cESParams();
+            v.SetInt(0, "PId", pId);
+            v.SetText(1, "RtId", t.RtId);
+            v.SetText(2, "PName", "Orders");
+            v.SetInt(3, "Enable", 1);
+            Assert.True(dba.InsertTable("ES_WorkFlow", v), dba.errDescription);
+            v = new cESParams();
+            v.SetInt(0, "TId", DBHelper.GetSysId(dba, CESEnum_SysId.SysIdTId));
+            v.SetText(1, "RtId", t.RtId);
+            v.SetInt(2, "PId", pId);
+            v.SetInt(3, "TType", (int)CESEnum_wfTaskType.startTask);
+            v.SetText(4, "TName", "Fill in");
+            Assert.True(dba.InsertTable("ES_WfTask", v), dba.errDescription);
+            dba.CommitTrans();
+
+            string key = Unique("local");
+            var local = new LocalDB();
+            local.dgt(As(u), key);
+            bool loaded = false;
+            Assert.True(local.dhg(t.RtId, ref loaded), local.ErrDescription);
+            var procs = new cProcInstRepo();
+            procs.Connect(As(u), "", key);
+            var starter = new CESType_RcOperator();
+            starter.RcId = rcId = DBHelper.GetSysId_s(Dba(), CESEnum_SysId.SysIdRcId, 1);
+            starter.opUser = new CESType_Operator { UserId = u.Id, UserLogin = u.Login, UserName = u.Name };
+            var starters = new cRcOperators();
+            starters.Add(starter);
+            string wiId = "", piId = "", wftName = "";
+            int wftId = 0;
+            Assert.True(procs.Start(t.RtId, starter.RcId, ref wiId, ref piId, ref wftId, ref wftName, starters), procs.ErrDescription);
+            return wiId;
         }
 
         /// <summary>The application database as its administrator (user 1) works in it.</summary>

@@ -4100,3 +4100,10 @@ alter table ES_VWiGroup add column if not exists TId int
 ;
 alter table ES_VWiGroup add column if not exists SubState int
 ;
+-- ES_v_DeptAdmin: the departments each user administers (ESUserRepo's ChargeDeptIds), the holders of the role "Dept Admin"
+-- of a department as ESDeptRepo saves them.
+create or replace view ES_v_DeptAdmin as
+select distinct d.UserId, d.DeptId
+from ES_UserRole_Dept d
+join ES_Role r on r.RoleId = d.RoleId and r.RoleName = 'Dept Admin'
+;

@@ -11,7 +11,8 @@ namespace EsWeb.Models
         public CESType_UserOption m_oUserOption;
         public string localDBKey;
         public IDBAccessor localDba;
-        public string SesId;
+        /// <summary>The ES session's id (the connection state's).</summary>
+        public string SesId { get { return m_stateForEsCore3.loginInfo.sesId; } }
         public string DftRtId;
         public string UserLoginName;
         public string loginAppName;
