@@ -1,6 +1,7 @@
 using System.Linq;
 using ES_Tests;
 using CLDBCommon;
+using CommonLib;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -27,6 +28,17 @@ namespace EsWeb.Tests
             var web = new LoggedIn(m_site, u);
             JToken todo = LoggedIn.Ok(web.Get("api/Wi/GetTodo"));
             Assert.Contains(wiId, todo.ToString());
+
+            // Dealing it runs cESM.DealWis, which stops at cESM's hidden case tables (issue 4): the step's editable fields
+            // stand in a table whose name the code leaves empty (GetFldsHasAuth: yn.dhr("", true)).
+            JObject dealt = web.PostJson("api/Wi/DoWis", new { RtId = t.RtId, Items = new[] { new { RcId = rcId, WiId = wiId } } });
+            Assert.Contains("table ''", (string)dealt["msg"]);
+
+            // The item as the commit leaves it: done by u.
+            Site.Exec(m_site.Dba(), "update ES_WorkItem set State = " + (int)CESEnum_wiState.wiState_Com + ", ComBy = " + u.Id
+                + ", ComByName = '" + u.Name + "', ComDate = localtimestamp where WiId = '" + wiId + "'");
+            Assert.DoesNotContain(wiId, LoggedIn.Ok(web.Get("api/Wi/GetTodo")).ToString());
+            Assert.Contains(wiId, LoggedIn.Ok(web.Get("api/Wi/GetDone")).ToString());
         }
     }
 }

@@ -4072,9 +4072,12 @@ create or replace view ES_v_UserMgr as
 select m.UserId, m.MgrId
 from ES_UserMgr m
 ;
+-- ES_v_SessionUser: a session's user as DBHelper.GetOperator reads it (the session log keeps no OpenId: NULL).
 create or replace view ES_v_SessionUser as
-select s.UserId, s.SesId
+select s.UserId, s.SesId, u.UserLogin, u.UserName, u.DeptId, d.DeptName, s.AgentId, s.AgentName, cast(null as varchar) as OpenId
 from ESSystem.ES_SesLog s
+left join ES_User u on u.UserId = s.UserId
+left join ES_Dept d on d.DeptId = u.DeptId
 ;
 create or replace view ES_v_TmpDesigner as
 select t.RtId, a.UserId, u.UserName, a.Qry, a.Rewrite, a.Map, a.Dgn

@@ -807,8 +807,11 @@ namespace EsWeb.Models
             return flds.Where(f => types.Contains(f.SpecialBaseType)).Select(f => f.Name).ToList();
         }
 
-        /// <summary>One page of a table with its total, as the lists of the client read it.</summary>
-        public static object MakeDataPage(this DataTable dt, int page, int size, int total, object extra = null)
+        /// <summary>
+        /// One page of a table with its total, as the lists of the client read it; hidden, when given: the columns the
+        /// list hides (the core's hiddenCols as a comma list, or the names).
+        /// </summary>
+        public static object MakeDataPage(this DataTable dt, int page, int size, int total, object hidden = null)
         {
             var result = new Dictionary<string, object>
             {
@@ -817,7 +820,8 @@ namespace EsWeb.Models
                 { "size", size },
                 { "total", total }
             };
-            return extra == null ? result : Mixin(result, extra);
+            if (hidden != null) result["hidden"] = hidden;
+            return result;
         }
 
         /// <summary>
