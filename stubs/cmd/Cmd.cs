@@ -1,7 +1,7 @@
 // Stand-in for cmd.exe, the Windows command interpreter, which this machine lacks. The programs
 // write their command lines to its standard input, ending with "&exit" (modCmd.runCmd/runCmd1).
-// It starts the program each command names with its arguments and does not wait for it, as cmd
-// does for a windowed program: a .NET .exe under mono, backslashes in the path taken as folder
+// It starts the .NET program each command names, under mono with its arguments, and does not wait
+// for it, as cmd does for a windowed program; backslashes in the path are taken as folder
 // separators. It runs nothing else: no built-in command, and no RegAsm, regsvr32 or rundll32 (there
 // is no COM and no Windows shell here); for such a command it says that it does not run it.
 using System;
@@ -31,17 +31,15 @@ internal static class Cmd
     private static void Run(string command, List<string> words)
     {
         string program = words[0].Trim('"').Replace('\\', '/');
-        if (!File.Exists(program))
+        if (!File.Exists(program) || !IsManaged(program))
         {
-            Console.Error.WriteLine("cmd.exe stand-in: not run here (only a program's file is started; no COM, no Windows shell): " + command);
+            Console.Error.WriteLine("cmd.exe stand-in: not run here (only a .NET program is started; no COM, no Windows shell): " + command);
             return;
         }
         StringBuilder args = new StringBuilder();
         for (int i = 1; i < words.Count; i++)
             args.Append(' ').Append(words[i]);
-        ProcessStartInfo info = IsManaged(program)
-            ? new ProcessStartInfo("mono", "\"" + program + "\"" + args)
-            : new ProcessStartInfo(program, args.ToString().TrimStart());
+        ProcessStartInfo info = new ProcessStartInfo("mono", "\"" + program + "\"" + args);
         info.UseShellExecute = false;
         Process.Start(info);
     }
