@@ -1166,7 +1166,7 @@ public enum CESEnum_TabStyle : int {
     Matrix = cross,
     Mul = byRow,
     NotSet = unknown,
-    Rangle = simple,
+    Rangle = byRow,
     RowPropInclude = byRow,
     ShowInDataDef = simple,
     ShowInMultiPageNode = simple,
@@ -1234,6 +1234,8 @@ public enum CESEnum_TabStyle : int {
     RowTab = byRow,
     ColTab = byCol,
     CellTab = simple,
+    // BaseBook.17's spelling.
+    stROW = byRow,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,

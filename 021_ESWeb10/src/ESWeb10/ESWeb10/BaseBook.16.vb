@@ -9,6 +9,7 @@ Imports System.Windows.Browser
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
+#If DUPLICATE_COPY Then ' the book's thisBook, moArrV, mhResult, m_err, thisConn, m_oTabs and m_oDba (011's BaseBook.vb)
     Dim sgWSKCfx6A As BookProp '工作簿属性
     Public moArrV As ArrayList '所有sheet的values内容
     Public mhResult As Hashtable
@@ -17,11 +18,12 @@ Partial Public Class BaseBook
 
     Private y3ASUkfBhP As xlTables
     Private Y2SSopIHnn As CLDBCommon.IDBAccessor
+#End If
 
     '清除上溯数据
     Private Sub B4KS42YHSR(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle)
         ' Login types 3, 4 and 5 leave the stored sheet values untouched.
-        If UdiSM0F8q5.loginType = 3 Or UdiSM0F8q5.loginType = 4 Or UdiSM0F8q5.loginType = 5 Then Exit Sub
+        If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then Exit Sub
         Dim bL, bl1, bS, bs1 As Long
         Dim nSheet As Integer = rng.sheetIdx - 1
         Dim castw As ArrayList = moArrV(nSheet)
@@ -136,7 +138,7 @@ Partial Public Class BaseBook
 
     ''在LoadAllSheetData ，palceCheckValues，MergeChange后面调用，目的是抹除向其他空单元格合并的值。
     Friend Sub l1eSdqXZo8(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle, Optional ByVal bCheckNext As Boolean = False, Optional ByVal rngNext As xlRng = Nothing)
-        If UdiSM0F8q5.loginType = 3 Or UdiSM0F8q5.loginType = 4 Or UdiSM0F8q5.loginType = 5 Then Exit Sub
+        If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then Exit Sub
         Dim tIsTwo As Boolean = False
         Dim bl, bs, bcc, brr As Long
         Dim sLastPhoto As String = String.Empty
@@ -255,6 +257,7 @@ Partial Public Class BaseBook
     End Sub
 
     ''检查非空值
+#If DUPLICATE_COPY Then ' 011's BaseBook.14.vb holds the built copy
     Public Function ValidNotNull_(ByRef bIsValid As Boolean, ByRef SheetNo As Integer, ByRef errSpec As ArrayList) As Boolean
         Dim t As xlTable, sNotNullPrompt As String
         sNotNullPrompt = ""
@@ -262,12 +265,12 @@ Partial Public Class BaseBook
         On Error GoTo ErrHandler
         SheetNo = -1
         bIsValid = True
-        For j As Integer = 1 To y3ASUkfBhP.Count()
-            t = y3ASUkfBhP.item(j)
+        For j As Integer = 1 To m_oTabs.Count()
+            t = m_oTabs.item(j)
             Dim nSheet As Integer = t.SheetId - 1
             ' When a required table fails this check, its fields are not checked, and SheetNo is
             ' always overwritten.
-            If t.required AndAlso Not y6RSmVVNFX(t, sgWSKCfx6A.kk, errSpec) Then
+            If t.required AndAlso Not y6RSmVVNFX(t, thisBook.kk, errSpec) Then
                 bIsValid = False
                 SheetNo = nSheet
             Else
@@ -307,9 +310,10 @@ LBL000:
         ' Invalid data still returns True, so callers must read bIsValid.
         Return True
 ErrHandler:
-        q95SIVDCjU(DhDSLOYbDl, Err.Number, Err.Description, "ValidNotNull_")
+        q95SIVDCjU(m_err, Err.Number, Err.Description, "ValidNotNull_")
         Return False
     End Function
+#End If
 
     '当全表所有行通过下拉条件生成，
     '应该验证下是否全部行都没有值，这样才不被视为非空
@@ -317,10 +321,10 @@ ErrHandler:
         Dim rs As CLDBCommon.IESRecordset
         Dim oParams As New CLDBCommon.cESParams, s As String, t1 As Hashtable
         s = "Select count(0) From (Select  0 From [" & _
-            t.LocalName & "_static$] with(nolock) Where kk = '" & Replace(sgWSKCfx6A.kk, "'", "''") & "' and ("
+            t.LocalName & "_static$] with(nolock) Where kk = '" & Replace(thisBook.kk, "'", "''") & "' and ("
         s = s & ") "
         s = Replace(s, "sColField", f.LocalName)
-        rs = Y2SSopIHnn.ExecQuery(s, oParams, Nothing)
+        rs = m_oDba.ExecQuery(s, oParams, Nothing)
         Using rs
             ' A count of zero passes. Otherwise one entry is added at the field's top-left cell.
             If rs.fields(0) = 0 Then
@@ -354,15 +358,15 @@ ErrHandler:
         Dim nSheet As Integer, nStartRow As Integer, nStartCol As Integer, nrow As Integer, nCol As Integer
         If t.Style <> CESEnum_TabStyle.tab_Cross Then
             s = "Select distinct Cast(rp as Int) rp From [" & _
-                t.LocalName & "_static$] with(nolock) Where kk = '" & Replace(sgWSKCfx6A.kk, "'", "''") & "' and ("
+                t.LocalName & "_static$] with(nolock) Where kk = '" & Replace(thisBook.kk, "'", "''") & "' and ("
             s = s & ") "
         Else
             s = "Select distinct Cast(rp as Int) rp,cp From [" & _
-                t.LocalName & "_static$] with(nolock) Where kk = '" & Replace(sgWSKCfx6A.kk, "'", "''") & "' and ("
+                t.LocalName & "_static$] with(nolock) Where kk = '" & Replace(thisBook.kk, "'", "''") & "' and ("
             s = s & ") "
         End If
         s = Replace(s, "sColField", f.LocalName)
-        rs = Y2SSopIHnn.ExecQuery(s, oParams, Nothing)
+        rs = m_oDba.ExecQuery(s, oParams, Nothing)
 
         Using rs
             ' With no rows the field passes, and sNotNullPrompt is left unchanged.

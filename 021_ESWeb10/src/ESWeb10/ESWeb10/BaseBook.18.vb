@@ -21,14 +21,14 @@ Partial Public Class BaseBook
         Dim bindFldId As Integer
         Dim oBind As ESRtFldStd_BindTo
         Dim oEnum As IEnumerator
-        Dim fld As xlField = y3ASUkfBhP.GetFld(fldId)
+        Dim fld As xlField = m_oTabs.GetFld(fldId)
         Dim tp As xlTable = CType(fld.Parent, xlTable)
         oParams = New cESParams
         oInsRowParams = New cESParams
         oInsCellParams = New cESParams
         arrValues = Split(bindValues, "")
         oKeyParams = New cESParams
-        oKeyParams.SetText(0, "", sgWSKCfx6A.kk)
+        oKeyParams.SetText(0, "", thisBook.kk)
         hashTabs = New Hashtable
         Dim bindFld As xlField
         Dim bindTp As xlTable
@@ -44,7 +44,7 @@ Partial Public Class BaseBook
             oBind = fld.m_oFldIdBinds.Item(i)
             bindFldId = oBind.BindRtfId
             If bindFldId <> 0 Then
-                bindFld = y3ASUkfBhP.GetFld(bindFldId)
+                bindFld = m_oTabs.GetFld(bindFldId)
                 bindTp = CType(bindFld.Parent, xlTable)
                 ' bindValues must hold at least ten values, one for each slot 0 to 9 in slot
                 ' order. Fewer raises an index error.
@@ -63,23 +63,23 @@ Partial Public Class BaseBook
                     ' position, so the updates below act on exactly one row for this key. Fixed
                     ' tables keep their existing row.
                     If bindTp.Style <> CESEnum_TabStyle.esFixed Then
-                        Y2SSopIHnn.DeleteTable(tabName, oKeyParams)
-                        oInsRowParams.SetText(0, "", sgWSKCfx6A.kk)
+                        m_oDba.DeleteTable(tabName, oKeyParams)
+                        oInsRowParams.SetText(0, "", thisBook.kk)
                         oInsRowParams.SetInt(1, "", 1)
-                        oInsCellParams.SetText(0, "", sgWSKCfx6A.kk)
+                        oInsCellParams.SetText(0, "", thisBook.kk)
                         oInsCellParams.SetInt(1, "", 1)
                         If bindTp.Style = CESEnum_TabStyle.esRowList Then
                             ' The stored row number is relative to the table's range. Editing
                             ' sheet row 12 in a table starting at row 10 stores row 3.
                             oInsRowParams.SetInt(2, "", rowIndex - bindTp.rng.r1 + 1)
-                            Y2SSopIHnn.InsertTable(tabName, oInsRowParams)
+                            m_oDba.InsertTable(tabName, oInsRowParams)
                         ElseIf bindTp.Style = CESEnum_TabStyle.esColList Then
                             oInsRowParams.SetInt(2, "", colIndex - bindTp.rng.c1 + 1)
-                            Y2SSopIHnn.InsertTable(tabName, oInsRowParams)
+                            m_oDba.InsertTable(tabName, oInsRowParams)
                         Else
                             oInsCellParams.SetInt(2, "", rowIndex - bindTp.rng.r1 + 1)
                             oInsCellParams.SetInt(3, "", colIndex - bindTp.rng.c1 + 1)
-                            Y2SSopIHnn.InsertTable(tabName, oInsCellParams)
+                            m_oDba.InsertTable(tabName, oInsCellParams)
                         End If
                     End If
                 End If
@@ -92,7 +92,7 @@ Partial Public Class BaseBook
                     Case ESDataTypes.esText
                         oParams.SetText(0, bindFld.LocalName, CStr(value))
                 End Select
-                Y2SSopIHnn.UpdateTable(tabName, oParams, oKeyParams)
+                m_oDba.UpdateTable(tabName, oParams, oKeyParams)
             End If
         Next
 
@@ -125,8 +125,8 @@ Partial Public Class BaseBook
             oRules = New Rules
             ' Rules may set bCancel and bRefresh. A failing rule records its error and returns
             ' False after the table writes have already been made.
-            If Not oRules.Rule_Apply("", ruleIds, Nothing, UdiSM0F8q5, Nothing, Me, bCancel, bRefresh, False, fld.sheetId, rowIndex, colIndex, -1, -1) Then
-                SetErr(DhDSLOYbDl, CStr(oRules.errNumber), oRules.errDescription, "")
+            If Not oRules.Rule_Apply("", ruleIds, Nothing, thisConn, Nothing, Me, bCancel, bRefresh, False, fld.sheetId, rowIndex, colIndex, -1, -1) Then
+                SetErr(m_err, CStr(oRules.errNumber), oRules.errDescription, "")
                 Return False
             End If
         End If
@@ -135,7 +135,7 @@ Partial Public Class BaseBook
 
     Friend Sub FillTableFromDb(ByVal tp As xlTable, Optional ByVal bRefresh As Boolean = False, Optional ByVal fldList As String = "", Optional ByVal fldIds As String = "", Optional ByVal lockedFldIds As String = "", Optional ByVal bFillStyle As Boolean = False, Optional ByVal bFillFormula As Boolean = False, Optional ByVal bProtectOthers As Boolean = False)
         Dim oParams As cESParams = New cESParams
-        oParams.SetText(0, "", sgWSKCfx6A.kk)
+        oParams.SetText(0, "", thisBook.kk)
         Dim i As Integer
         Dim sheetRows As ArrayList
         Dim bLocked As Boolean, bInFldIds As Boolean, bProtect As Boolean
@@ -145,7 +145,7 @@ Partial Public Class BaseBook
         Dim fldName As String
         Dim value As Object
 
-        Using rs As IESRecordset = Y2SSopIHnn.SelectTable("" & CStr(tp.tabId), CStr(IIf(Len(fldList) > 0, fldList, tp.fldsList)), oParams)
+        Using rs As IESRecordset = m_oDba.SelectTable("" & CStr(tp.tabId), CStr(IIf(Len(fldList) > 0, fldList, tp.fldsList)), oParams)
             ' With no stored row, the sheet keeps whatever it already shows.
             If rs.eof Then
                 Exit Sub
@@ -166,7 +166,7 @@ Partial Public Class BaseBook
                     ' Protection is decided before the web-login check below. A field locked only
                     ' because of its LocType still gets protection when bProtectOthers is set.
                     bProtect = bProtectOthers AndAlso Not bLocked
-                    If fld.LocType <> 0 And UdiSM0F8q5.loginType = CESEnum_LoginType.esWeb Then
+                    If fld.LocType <> 0 And thisConn.loginType = CESEnum_LoginType.esWeb Then
                         bLocked = True
                     End If
                     value = rs.fields(i, "")
@@ -243,9 +243,9 @@ Partial Public Class BaseBook
         Next
 
         qry = New cESM
-        qry.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
+        qry.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         pCreatedAutoId = ""
-        If Not qry.CreAutoIdBeforeSave(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, sgWSKCfx6A.wftId, sgWSKCfx6A.RcId, sgWSKCfx6A.WiId, pCreatedAutoId, queryGroup, 0) Then
+        If Not qry.CreAutoIdBeforeSave(thisBook.kk, thisBook.RtId, thisBook.wftId, thisBook.RcId, thisBook.WiId, pCreatedAutoId, queryGroup, 0) Then
             ' A failed generation raises, and the refresh below is then skipped.
             Err.Raise(qry.ErrNumber, Description:=qry.ErrDescription)
         End If
@@ -300,8 +300,8 @@ Partial Public Class BaseBook
         AppendBarcodeSize(queryGroup)
 
         qry = New cESM
-        qry.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
-        If Not qry.CreBarcode(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, sgWSKCfx6A.wftId, sgWSKCfx6A.RcId, queryGroup) Then
+        qry.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
+        If Not qry.CreBarcode(thisBook.kk, thisBook.RtId, thisBook.wftId, thisBook.RcId, queryGroup) Then
             Err.Raise(qry.ErrNumber, Description:=qry.ErrDescription)
         End If
         If Not String.IsNullOrEmpty(pCreatedEncode) Then
@@ -352,24 +352,34 @@ Partial Public Class BaseBook
         End If
     End Sub
 
+    ''' <summary>The template's workflow row (ES_WorkFlow) that LoadWorkFlowInfo reads.</summary>
+    Private Structure WorkFlowInfo
+        Dim RefNodeId As String
+        Dim RefCcId As String
+        Dim RefPrpIns As String
+        Dim RefSubTpIns As String
+        Dim BookmarkCodes As String
+        Dim WFType As Integer
+    End Structure
+
     Private Sub LoadWorkFlowInfo()
         Dim arr As CLDBCommon.cESParams = New CLDBCommon.cESParams
         Dim rs As CLDBCommon.IESRecordset
-        arr.SetText(0, ESCore.ConstKeyNodeID_RootNode, sgWSKCfx6A.RtId)
-        arr.SetInt(1, ESCore.ConstKeyWFID, sgWSKCfx6A.wftId)
-        rs = Y2SSopIHnn.SelectTable("ES_WorkFlow", "RefNodeID,RefCcId,RefPrpIns,RefSubTpIns,BookmarkCodes,WFType", arr)
+        arr.SetText(0, ESCore.ConstKeyNodeID_RootNode, thisBook.RtId)
+        arr.SetInt(1, ESCore.ConstKeyWFID, thisBook.wftId)
+        rs = m_oDba.SelectTable("ES_WorkFlow", "RefNodeID,RefCcId,RefPrpIns,RefSubTpIns,BookmarkCodes,WFType", arr)
         Using rs
             With rs
                 ' With no workflow row, the fields of PZFSQxFnY5 keep their previous values.
                 If .eof = True Then Exit Sub
                 ' Indexes 0 to 4 follow the column order in the select list above. WFType is read
                 ' by name.
-                PZFSQxFnY5.EKhSzuZfq6 = CStr(.fields(0))
-                PZFSQxFnY5.HIuc6Tjum7 = CStr(.fields(1))
-                PZFSQxFnY5.XaocabqL0p = CStr(.fields(2))
-                PZFSQxFnY5.qOTclPyrtG = CStr(.fields(3))
-                PZFSQxFnY5.OoIcSO2ODt = CStr(.fields(4))
-                PZFSQxFnY5.fbucchm5sp = CInt(.fields("WFType"))
+                PZFSQxFnY5.RefNodeId = CStr(.fields(0))
+                PZFSQxFnY5.RefCcId = CStr(.fields(1))
+                PZFSQxFnY5.RefPrpIns = CStr(.fields(2))
+                PZFSQxFnY5.RefSubTpIns = CStr(.fields(3))
+                PZFSQxFnY5.BookmarkCodes = CStr(.fields(4))
+                PZFSQxFnY5.WFType = CInt(.fields("WFType"))
             End With
         End Using
     End Sub
@@ -382,6 +392,7 @@ Partial Public Class BaseBook
         oErr.Source = PubWeb.push(source, oErr.Source)
     End Sub
 
+#If DUPLICATE_COPY Then ' 011's BaseBook.15.vb holds the built copy
     Public Function CreateRcFile(ByVal rootPath As String, ByVal saveCase As Boolean, ByRef err As String, ByVal ruleIds As String) As String
         Dim sRuleName As String = Nothing
         Dim oCasePic As ESCasePic
@@ -446,6 +457,7 @@ Partial Public Class BaseBook
         End If
         Return rcFileName
     End Function
+#End If
 End Class
 
 

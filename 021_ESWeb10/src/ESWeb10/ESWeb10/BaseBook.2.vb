@@ -230,6 +230,7 @@ Partial Public Class BaseBook
 
     End Sub
 
+#If DUPLICATE_COPY Then ' 011's BaseBook.2.vb holds the built copy
     ''' <summary>
     ''' 開案只顯示有值資料,若無則顯示最後9999999
     ''' </summary>
@@ -274,6 +275,7 @@ Partial Public Class BaseBook
             Me.A1rStFgRAH(rngNames, rngFormula, False, Nothing)
         End If
     End Sub
+#End If
 
 #End Region
 

@@ -25,9 +25,13 @@ Imports ESBA
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
     '选项
+#If DUPLICATE_COPY Then ' the book's thisConn (011's BaseBook.vb)
     Private UdiSM0F8q5 As connInfo
+#End If
     Private Mg6Sx2cRpg As ESRtTables
+#If DUPLICATE_COPY Then ' the book's m_oTabs (011's BaseBook.vb)
     Private y3ASUkfBhP As xlTables
+#End If
     Private EsoSPlnyAe As IPushResult
     Private geUSGJl3Wj As ESSignRcInfos
 
@@ -59,11 +63,11 @@ Partial Public Class BaseBook
             ElseIf f.GetAttribute("SignType") = CStr(SignFldType.FillIn) Then
                 appendProp(cellProps, "SignFld", 21)
             Else
-                fld = y3ASUkfBhP.GetFld(CInt(fldId))
+                fld = m_oTabs.GetFld(CInt(fldId))
                 If fld.Is2dBarcode Then
                     barCode = New ESStd2dBarCode
                     barCodeRepo = New ESStd2dBarCodeRepo
-                    barCodeRepo.Connect(UdiSM0F8q5.m_stateForEsCore3, "", "")
+                    barCodeRepo.Connect(thisConn.m_stateForEsCore3, "", "")
                     barCode = barCodeRepo.GetOne(CInt(fld.StdId))
                     appendProp(cellProps, "CodeType", barCode.CodeType)
 
@@ -82,8 +86,8 @@ Partial Public Class BaseBook
                 End If
             End If
         End If
-        If sgWSKCfx6A.LinkFlds <> "" Then
-            If f_itemExists(fldId, sgWSKCfx6A.LinkFlds, ",") Then
+        If thisBook.LinkFlds <> "" Then
+            If f_itemExists(fldId, thisBook.LinkFlds, ",") Then
                 appendProp(cellProps, "LinkFld", fldId)
             End If
         End If
@@ -156,7 +160,7 @@ Partial Public Class BaseBook
 
             ' A non-empty signature value whose protected content no longer matches is replaced by
             ' a resource message. This happens only when the book is editable.
-            If d <> "" AndAlso sgWSKCfx6A.IsReadOnly = False _
+            If d <> "" AndAlso thisBook.IsReadOnly = False _
             AndAlso e.IsSignature AndAlso UJ1lCPYtyG(e) = False Then
                 '签名不一致的，需要改变内容
                 d = Global.ESWeb10.Resources.res.S01097
@@ -171,7 +175,7 @@ Partial Public Class BaseBook
 
             ' For an invisible book, values are still set above but no edit state is computed and
             ' nothing is pushed.
-            If sgWSKCfx6A.Visible = False Then
+            If thisBook.Visible = False Then
                 Exit Sub
             End If
 
@@ -270,7 +274,7 @@ Partial Public Class BaseBook
                 appendProp(c, "Text", cellText)
                 If keepStyle Then
                     ' A fixed-style cell is pushed only for Form, Doc and FormTemplate logins.
-                    If Not ((UdiSM0F8q5.loginType = CESEnum_LoginType.t_Form) Or (UdiSM0F8q5.loginType = CESEnum_LoginType.t_Doc) Or (UdiSM0F8q5.loginType = CESEnum_LoginType.t_FormTemplate)) Then
+                    If Not ((thisConn.loginType = CESEnum_LoginType.t_Form) Or (thisConn.loginType = CESEnum_LoginType.t_Doc) Or (thisConn.loginType = CESEnum_LoginType.t_FormTemplate)) Then
                         Exit Sub
                     End If
                 ElseIf baseType = 6 Then
@@ -310,8 +314,8 @@ Partial Public Class BaseBook
         ' fields. Sign records are loaded once per book and then reused.
         If geUSGJl3Wj Is Nothing Then
             Dim signRepo As New ESSignRcRepo
-            signRepo.Connect(UdiSM0F8q5.m_stateForEsCore3, "", "")
-            geUSGJl3Wj = signRepo.GetListByRcId(sgWSKCfx6A.RcId)
+            signRepo.Connect(thisConn.m_stateForEsCore3, "", "")
+            geUSGJl3Wj = signRepo.GetListByRcId(thisBook.RcId)
         End If
         Dim signInfo As ESSignRcInfo
         signInfo = geUSGJl3Wj.Item(c.LocalName)
@@ -319,23 +323,24 @@ Partial Public Class BaseBook
         If signInfo Is Nothing Then Return False
 
         Dim esm As New cESM
-        esm.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
+        esm.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
         Dim signValues As String
         signValues = ""
         ' Stored bound field ids take priority. Otherwise they come from the first standard of the
         ' field's runtime definition.
         If signInfo.BindRtfIds <> "" Then
-            signValues = esm.GetSignFldsValues(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, signInfo.BindRtfIds)
+            signValues = esm.GetSignFldsValues(thisBook.kk, thisBook.RtId, signInfo.BindRtfIds)
         ElseIf signInfo.ProtectContent <> "" Then
             Dim tbl As xlTable
             tbl = c.Parent
             Dim rtFld As ESRtField
             rtFld = Mg6Sx2cRpg.Item("Tbl" & CStr(tbl.tabId)).Fields.Item(c.LocalName)
-            signValues = esm.GetSignFldsValues(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, rtFld.FldStdList(0).FldSign.BindRtfIds)
+            signValues = esm.GetSignFldsValues(thisBook.kk, thisBook.RtId, rtFld.FldStdList(0).FldSign.BindRtfIds)
         End If
         Return signValues.Equals(signInfo.ProtectContent)
     End Function
 
+#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
     ''' <summary>
     ''' Only queues a sign record, keyed "k" plus the field id, with changed set. The record is
     ''' written to the database by SaveSign.
@@ -356,7 +361,9 @@ Partial Public Class BaseBook
         geUSGJl3Wj.Add("k" & signInfo.RtfId.ToString, signInfo, 0)
         Return True
     End Function
+#End If
 
+#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
     ''' <summary>
     ''' The first table holding the field wins. If no table holds it, rttId is left unchanged.
     ''' </summary>
@@ -373,7 +380,9 @@ Partial Public Class BaseBook
         Next
 
     End Sub
+#End If
 
+#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
     Public Function SaveSign() As Boolean
         ' With no sign records, nothing is saved and the result is True.
         If geUSGJl3Wj Is Nothing = False AndAlso geUSGJl3Wj.Count > 0 Then
@@ -409,6 +418,7 @@ Partial Public Class BaseBook
 
         Return True
     End Function
+#End If
 
 End Class
 End Namespace

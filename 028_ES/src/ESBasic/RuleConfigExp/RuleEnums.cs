@@ -180,6 +180,8 @@ namespace ESBasic.RuleConfigExp
         esFillOpSetFormula,
         esFillOpMatchWith,
         esFillOpEditOption,
+        // BaseBook.17's spelling: no fill operation given, the first.
+        None = esFillOpSetVal,
         ClearFields = esFillOpSetVal,
         DeleteValue = esFillOpSetVal,
         MatchDisplayValue = esFillOpMatchWith,

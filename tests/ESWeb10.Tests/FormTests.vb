@@ -1,0 +1,25 @@
+Imports Lorsario.Zenvaro.Core
+Imports Xunit
+
+''' <summary>A form behind the login (Main1.aspx): WebBook.NewBook on the template, whose book (BaseBook) is filled and saved.</summary>
+<Collection("site")>
+Public Class FormTests
+    Private ReadOnly m_site As AppSite
+
+    Public Sub New(site As AppSite)
+        m_site = site
+    End Sub
+
+    ''' <summary>A new form on a template (a file stored for it) stops where the core's case creation is blocked (README):
+    ''' cESM's table of the template's locked and hidden fields is hidden (an empty name); the page opens its error window with the core's error.</summary>
+    <Fact>
+    Public Sub ANewFormStopsAtTheCoresCaseCreation()
+        Dim table As ESRtTable = Nothing
+        Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Orders", table)
+        m_site.AppSql("update ES_TmpAdd set TmpFile = decode('504b0304', 'hex') where RtId = '" & t.RtId & "'")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/Main1.aspx?repref=" & t.RtId)
+        Assert.Contains("ES.ActiveBook.pageLoadError = true", page)
+        Assert.Contains("showError.aspx?errMessage=Error in cESM.CaseNew: Field 'rtid' not defined in table ''", System.Web.HttpUtility.UrlDecode(page))
+    End Sub
+End Class
