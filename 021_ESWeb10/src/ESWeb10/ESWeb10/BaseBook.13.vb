@@ -341,19 +341,19 @@ Namespace ESWeb10.ESWeb10
 
         Private Sub LoadTables()
             ' The tables are loaded once per instance. Later calls only repeat AfterTablesLoaded.
-            If Mg6Sx2cRpg IsNot Nothing Then
+            If m_oESTabs IsNot Nothing Then
                 AfterTablesLoaded()
                 Exit Sub
             End If
-            Mg6Sx2cRpg = New ESRtTables
+            m_oESTabs = New ESRtTables
             Dim i As Integer, j As Integer, lCount As Integer
             Dim oRepo As New ESRtTableRepo
             oRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
             ' The ESRtTables created just above is replaced by the repository result.
-            Mg6Sx2cRpg = oRepo.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(thisConn.localDBKey, ""), CESEnum_TabStyle.esTStyNormal, False)
+            m_oESTabs = oRepo.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(thisConn.localDBKey, ""), CESEnum_TabStyle.esTStyNormal, False)
             m_oTabs = New xlTables
             Dim oRtTable As ESRtTable
-            Dim oRtTables As ESRtTables = Mg6Sx2cRpg
+            Dim oRtTables As ESRtTables = m_oESTabs
             lCount = oRtTables.Count
             Dim sAuthInfo As String = ""
             ' The authorised field list is fetched only once. On later calls sAuthInfo stays ""

@@ -30,7 +30,7 @@ Partial Public Class BaseBook
 
         ' After this call bS..bs1 serve as the row bounds and bL..bl1 as the column bounds, since
         ' castw is indexed by row and then by column.
-        rng.k9VJFnKCl1(bS, bL, bs1, bl1, -1)
+        rng.getRngInfo(bS, bL, bs1, bl1, -1)
 
         If style = CESEnum_TabStyle.tab_Column Then
             Dim l, n As Long
@@ -150,11 +150,11 @@ Partial Public Class BaseBook
         nSheet = rng.sheetIdx - 1
         Dim castw As ArrayList = moArrV(nSheet)
 
-        rng.k9VJFnKCl1(bcc, bs, brr, bl, -1)
+        rng.getRngInfo(bcc, bs, brr, bl, -1)
         nextVal = ""
         ' Only the first column of rngNext (in tab_Column) or its first row (in tab_Row) is
         ' compared. Without rngNext, br2 and brl stay 0.
-        If rngNext IsNot Nothing Then rngNext.k9VJFnKCl1(br2, brl, brb, brt, -1)
+        If rngNext IsNot Nothing Then rngNext.getRngInfo(br2, brl, brb, brt, -1)
         If style = CESEnum_TabStyle.tab_Column Then
             lastVal = ""
             lastNext = ""
@@ -194,10 +194,10 @@ Partial Public Class BaseBook
                     End If
                 End If
                 ' Only a run of two or more rows with a non-empty value is passed on. For example,
-                ' "a" in rows 2 to 4 followed by "b" in row 5 calls BXBlHnK1Y4(nSheet, 2, bs, 4,
+                ' "a" in rows 2 to 4 followed by "b" in row 5 calls setMergeCell(nSheet, 2, bs, 4,
                 ' bl).
                 If nStart > nlast AndAlso lastVal.Length > 0 Then
-                    BXBlHnK1Y4(nSheet, nlast, bs, nStart, bl)
+                    setMergeCell(nSheet, nlast, bs, nStart, bl)
                 End If
                 lastVal = sLastPhoto
                 lastNext = nextVal
@@ -206,7 +206,7 @@ Partial Public Class BaseBook
             Next
             ' Closes a run that is still open when the range ends.
             If nStart > nlast AndAlso sLastPhoto.Length > 0 Then
-                BXBlHnK1Y4(nSheet, nlast, bs, nStart, bl)
+                setMergeCell(nSheet, nlast, bs, nStart, bl)
             End If
         ElseIf style = CESEnum_TabStyle.tab_Row Then
             lastVal = ""
@@ -243,7 +243,7 @@ Partial Public Class BaseBook
                 End If
 
                 If nStart > nlast AndAlso lastVal.Length > 0 Then
-                    BXBlHnK1Y4(nSheet, bcc, nlast, brr, nStart)
+                    setMergeCell(nSheet, bcc, nlast, brr, nStart)
                 End If
                 lastVal = sLastPhoto
                 lastNext = nextVal
@@ -251,7 +251,7 @@ Partial Public Class BaseBook
                 nStart = nT
             Next
             If nStart > nlast AndAlso sLastPhoto.Length > 0 Then
-                BXBlHnK1Y4(nSheet, bcc, nlast, brr, nStart)
+                setMergeCell(nSheet, bcc, nlast, brr, nStart)
             End If
         End If
     End Sub

@@ -84,7 +84,7 @@ Partial Public Class BaseBook
                     End If
                 End If
                 oParams.Clear()
-                Select Case uaES18IDXV(bindFld.BaseType)
+                Select Case dbType_(bindFld.BaseType)
                     Case ESDataTypes.esDate
                         oParams.SetDate(0, bindFld.LocalName, CDate(value))
                     Case ESDataTypes.esDouble
@@ -110,7 +110,7 @@ Partial Public Class BaseBook
         tabList = ""
         While oEnum.MoveNext()
             oEntry = oEnum.Current
-            PubWeb.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
+            pubfunc.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
             oEntry = Nothing
         End While
 
@@ -172,7 +172,7 @@ Partial Public Class BaseBook
                     value = rs.fields(i, "")
                     ' Only the top-left cell of the field's range receives the value.
                     hashCell = CType(sheetRows(fld.rng.r1)(fld.rng.c1), Hashtable)
-                    RAcldhpTdQ(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
+                    ProcOneCell_(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
                 End If
             Next
         End Using
@@ -192,7 +192,7 @@ Partial Public Class BaseBook
         ' With a field list, the result is True only when one of the table's field ids is in it.
         ' Otherwise it falls through with False.
         For i = 0 To tp.Fields.Count - 1
-            If PubWeb.f_itemExists(CStr(tp.Fields.Item(i).Id), fldids, "") Then Return True
+            If pubfunc.f_itemExists(CStr(tp.Fields.Item(i).Id), fldids, "") Then Return True
         Next
 
     End Function
@@ -204,7 +204,7 @@ Partial Public Class BaseBook
         If fld Is Nothing Then Exit Sub
 
         rng = New xlRng
-        rng.Tv9JPRD5Xc(rowIndex, colIndex, -1, -1, sheetId)
+        rng.setRng(rowIndex, colIndex, -1, -1, sheetId)
         CreateTriggeredAutoIds(fld.TriggerAutoId, TryCast(fld.Parent, xlTable).LocalName, True, rng)
     End Sub
 
@@ -239,7 +239,7 @@ Partial Public Class BaseBook
         ' Hashtable order is not defined, so the group order in queryGroup can differ between
         ' calls.
         For Each item In hash.Keys
-            PubWeb.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
+            pubfunc.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
         Next
 
         qry = New cESM
@@ -262,7 +262,7 @@ Partial Public Class BaseBook
         If fld Is Nothing Then Exit Sub
 
         rng = New xlRng
-        rng.Tv9JPRD5Xc(rowIndex, colIndex, -1, -1, sheetId)
+        rng.setRng(rowIndex, colIndex, -1, -1, sheetId)
         CreateTriggeredBarcodes(fld.TriggerEncode, TryCast(fld.Parent, xlTable).LocalName, True, rng)
     End Sub
 
@@ -292,7 +292,7 @@ Partial Public Class BaseBook
         Next
 
         For Each item In hash.Keys
-            PubWeb.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
+            pubfunc.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
         Next
         ' The list is copied before AppendBarcodeSize rewrites queryGroup by reference. The
         ' refresh below uses the list without sizes.
@@ -338,7 +338,7 @@ Partial Public Class BaseBook
             newvalue = ""
             For j = 0 To n
                 tempstr = tempstr2(j) + "$" + CStr(longth) + "x" + CStr(heigth)
-                PubWeb.f_appItemToList(tempstr, newvalue, "", True)
+                pubfunc.f_appItemToList(tempstr, newvalue, "", True)
 
             Next
             ' A key that repeats across entries makes Add throw.

@@ -456,7 +456,7 @@ Partial Public Class BaseBook
                 fldRng = Me.NmelrBObnY(fld, tabStyle, recCount, startRow, 0, 1)
                 recIdx = -1
 
-                fldRng.k9VJFnKCl1(rowStart, colStart, rowEnd, colEnd, -1)
+                fldRng.getRngInfo(rowStart, colStart, rowEnd, colEnd, -1)
                 If oTab.Style = CESEnum_TabStyle.TrnVer Then
                     colIdx = colStart
                     ' Each cell in the range takes the next record, so the range must span no more
@@ -470,7 +470,7 @@ Partial Public Class BaseBook
                         ' Cells holding TmpVal or formula keep their value and are not overwritten
                         ' from the database.
                         If Not cell.ContainsKey("TmpVal") AndAlso Not cell.ContainsKey("formula") Then
-                            Me.RAcldhpTdQ(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
+                            Me.ProcOneCell_(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
                         End If
                     Next
                 Else
@@ -483,7 +483,7 @@ Partial Public Class BaseBook
                         cell = rowCells.Item(colIdx)
                         'insert each field, each corresponding cell from .rs.
                         If Not cell.ContainsKey("TmpVal") AndAlso Not cell.ContainsKey("formula") Then
-                            Me.RAcldhpTdQ(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
+                            Me.ProcOneCell_(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
                         End If
                     Next
                 End If

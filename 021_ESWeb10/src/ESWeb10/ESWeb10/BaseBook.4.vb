@@ -28,13 +28,20 @@ Partial Public Class BaseBook
 #If DUPLICATE_COPY Then ' the book's thisConn (011's BaseBook.vb)
     Private UdiSM0F8q5 As connInfo
 #End If
+#If DUPLICATE_COPY Then ' the book's m_oESTabs (011's BaseBook pieces)
     Private Mg6Sx2cRpg As ESRtTables
+#End If
 #If DUPLICATE_COPY Then ' the book's m_oTabs (011's BaseBook.vb)
     Private y3ASUkfBhP As xlTables
 #End If
+#If DUPLICATE_COPY Then ' the book's m_oPushResult (011's BaseBook pieces)
     Private EsoSPlnyAe As IPushResult
+#End If
+#If DUPLICATE_COPY Then ' the book's m_oSignRcs (011's BaseBook pieces)
     Private geUSGJl3Wj As ESSignRcInfos
+#End If
 
+#If DUPLICATE_COPY Then ' another version's ProcCellInTab_setAtt_ (011's BaseBook.4.vb holds the built copy)
     ''' <summary>
     ''' Copies one cell's edit settings from the layout element f into the property table at
     ''' moArrV(c)(d)(e). Changes go straight into that Hashtable, so the next reads of this cell see
@@ -140,8 +147,10 @@ Partial Public Class BaseBook
             End If
         End If
     End Sub
+#End If
 
     '根据单元格属性，确定一个单元格的值还有是否可以修改值
+#If DUPLICATE_COPY Then ' another version's ProcOneCell_ (011's BaseBook.4.vb holds the built copy)
     Private Sub RAcldhpTdQ(ByRef c As Hashtable, ByVal d As String, ByVal e As xlField,
                          ByVal f As Boolean, ByVal h As Integer, ByVal k As Integer,
                          ByVal l As Integer, Optional ByVal o As Boolean = False, Optional ByVal r As Boolean = False,
@@ -306,9 +315,11 @@ Partial Public Class BaseBook
             End If
         End If
     End Sub
+#End If
 
     '--#################################第二大类：填单写入Excel 部分  #################################
 
+#If DUPLICATE_COPY Then ' another version's validSign (011's BaseBook.4.vb holds the built copy)
     Private Function UJ1lCPYtyG(ByVal c As xlField) As Boolean
         ' Returns True when the stored protected content equals the current values of the bound
         ' fields. Sign records are loaded once per book and then reused.
@@ -339,6 +350,7 @@ Partial Public Class BaseBook
         End If
         Return signValues.Equals(signInfo.ProtectContent)
     End Function
+#End If
 
 #If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
     ''' <summary>

@@ -260,7 +260,7 @@ Partial Public Class BaseBook
                                 rsTmp.fields("bSheetProc") <> 0, pbOnlySave, bChanged)
                 ' Only records whose cells actually changed are added to the context.
                 If bChanged Then
-                    PubWeb.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
+                    pubfunc.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
                 End If
                 rsTmp.MoveNext()
             Loop
