@@ -19,11 +19,9 @@ Imports ESCalCln10
 Namespace ESWeb10.ESWeb10
     Partial Public Class BaseBook
 
-#If DUPLICATE_COPY Then ' the book's m_oRuleQrys and m_oRuleInsDetails (011's BaseBook.vb)
         Private VdVSf7VBOK As cRuleQrys
         Private EJaSNdGJVJ As cRuleInsDetails
-#End If
-        Private PZFSQxFnY5 As WorkFlowInfo
+        Private PZFSQxFnY5 As KBJVyKepT43RIRBbCL
 
 #Region "计算公式"
 
@@ -103,7 +101,6 @@ Namespace ESWeb10.ESWeb10
         End Sub
 
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.11.vb holds the built copy
         ''' <summary>
         ''' 为新单元格获取满足要求的计算公式所在单元格
         ''' </summary>
@@ -165,7 +162,6 @@ Namespace ESWeb10.ESWeb10
             End With
 
         End Sub
-#End If
 
 
         ''' <summary>
@@ -240,7 +236,6 @@ Namespace ESWeb10.ESWeb10
 
 #End Region
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.11.vb holds the built copy
         Public Sub CalFormulas()
             ' With no collected cells the calculator is not called, and mhResult is unchanged.
             If mhFormulaCells.Count = 0 Then Exit Sub
@@ -249,9 +244,7 @@ Namespace ESWeb10.ESWeb10
             ' cells.
             mhFormulaCells.Clear()
         End Sub
-#End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.11.vb holds the built copy
         ''' <summary>
         ''' 在保存之前,根据FormulaExt 中的自动编码规则，创建Id, 然后计算有关的计算公式和规则
         ''' </summary>
@@ -302,10 +295,8 @@ Namespace ESWeb10.ESWeb10
             ' calculated.
             resArrV = Me.ArrVResult
         End Sub
-#End If
 
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.11.vb holds the built copy
         Public Sub ApplyRulesOnAutoIdsBeforeSave()
             If BookProp.IsReadOnly Then Exit Sub
             InitExtData()
@@ -336,30 +327,29 @@ Namespace ESWeb10.ESWeb10
             '设置Cell值,并且计算有关规则
             Me.smartParseAndSetCellValue(sCreatedAutoIds, False, True, True, False, False)
         End Sub
-#End If
 
 
         Private Sub LoadTables()
             ' The tables are loaded once per instance. Later calls only repeat AfterTablesLoaded.
-            If m_oESTabs IsNot Nothing Then
+            If Mg6Sx2cRpg IsNot Nothing Then
                 AfterTablesLoaded()
                 Exit Sub
             End If
-            m_oESTabs = New ESRtTables
+            Mg6Sx2cRpg = New ESRtTables
             Dim i As Integer, j As Integer, lCount As Integer
             Dim oRepo As New ESRtTableRepo
-            oRepo.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
+            oRepo.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
             ' The ESRtTables created just above is replaced by the repository result.
-            m_oESTabs = oRepo.GetAll_Local(thisBook.RtId, DBHelper.CreateDba2Local(thisConn.localDBKey, ""), CESEnum_TabStyle.esTStyNormal, False)
-            m_oTabs = New xlTables
+            Mg6Sx2cRpg = oRepo.GetAll_Local(sgWSKCfx6A.RtId, DBHelper.CreateDba2Local(UdiSM0F8q5.localDBKey, ""), CESEnum_TabStyle.esTStyNormal, False)
+            y3ASUkfBhP = New xlTables
             Dim oRtTable As ESRtTable
-            Dim oRtTables As ESRtTables = m_oESTabs
+            Dim oRtTables As ESRtTables = Mg6Sx2cRpg
             lCount = oRtTables.Count
             Dim sAuthInfo As String = ""
             ' The authorised field list is fetched only once. On later calls sAuthInfo stays ""
             ' when passed to FillXlTable.
             If m_sFldsHasAuth Is Nothing Then
-                m_sFldsHasAuth = GetFldsHasAuth(thisBook.RtId, thisBook.wftId, sAuthInfo)
+                m_sFldsHasAuth = GetFldsHasAuth(sgWSKCfx6A.RtId, sgWSKCfx6A.wftId, sAuthInfo)
             End If
             Dim sFldsHasAuth As String = m_sFldsHasAuth
             Dim oTable As xlTable
@@ -371,17 +361,17 @@ Namespace ESWeb10.ESWeb10
                 If oRtTable.Style <> CESEnum_TabStyle.esTStyMulti Then
                     oTable = New xlTable
                     FillXlTable(oTable, oRtTable, sFldsHasAuth, -1, sAuthInfo)
-                    m_oTabs.Add(oTable)
+                    y3ASUkfBhP.Add(oTable)
                 Else
                     aIndexes = Split("", "")
                     For j = 0 To UBound(aIndexes)
                         oTable = New xlTable
                         FillXlTable(oTable, oRtTable, sFldsHasAuth, CInt(aIndexes(j)), sAuthInfo)
-                        m_oTabs.Add(oTable)
+                        y3ASUkfBhP.Add(oTable)
                     Next
                 End If
             Next
-            ' Trigger rules are attached to fields of m_oTabs, so the loop above must finish
+            ' Trigger rules are attached to fields of y3ASUkfBhP, so the loop above must finish
             ' first. Field authorisation is applied after that, and AfterTablesLoaded runs last.
             LoadTriggerRules()
             ApplyFldsHasAuth(sFldsHasAuth)
@@ -397,33 +387,33 @@ Namespace ESWeb10.ESWeb10
         ''' <remarks></remarks>
 
         Private Sub LoadRuleQrys()
-            ' Both rule sets are loaded together, so a non-empty m_oRuleQrys also means m_oRuleInsDetails
+            ' Both rule sets are loaded together, so a non-empty VdVSf7VBOK also means EJaSNdGJVJ
             ' has already been loaded.
-            If m_oRuleQrys IsNot Nothing Then Exit Sub
+            If VdVSf7VBOK IsNot Nothing Then Exit Sub
             '首先载入和工作簿有关的所有触发规则信息
             Dim rtFilter As CESCoreWSFace.CESType_FilterRule
             rtFilter = New CESCoreWSFace.CESType_FilterRule
-            rtFilter.rtIds = Me.thisBook.RtId
+            rtFilter.rtIds = Me.sgWSKCfx6A.RtId
             rtFilter.RuleType = CStr(xlFormulaType_FsOtherRule0Tr)
             ' The workflow filter is applied only for a positive wftId. Otherwise rules for all
             ' workflows are returned.
-            If Me.thisBook.wftId > 0 Then rtFilter.wftId = Me.thisBook.wftId
-            m_oRuleQrys = SimpleQry.GetRuleQrys(rtFilter, False, Me.thisConn.m_stateForEsCore3, thisConn.localDBKey)
+            If Me.sgWSKCfx6A.wftId > 0 Then rtFilter.wftId = Me.sgWSKCfx6A.wftId
+            VdVSf7VBOK = SimpleQry.GetRuleQrys(rtFilter, False, Me.UdiSM0F8q5.m_stateForEsCore3, UdiSM0F8q5.localDBKey)
 
             ' A fresh filter is built so that RuleType and Op from the first query do not carry
             ' over.
             rtFilter = New CESCoreWSFace.CESType_FilterRule
-            rtFilter.rtIds = Me.thisBook.RtId
+            rtFilter.rtIds = Me.sgWSKCfx6A.RtId
             rtFilter.RuleType = CStr(CESCoreWSFace.CESEnum_RuleType.esRuleInsDetailRule3)
             rtFilter.Op = CStr(CESCoreWSFace.CESEnum_RuleIDRtOp_Ins)
-            If Me.thisBook.wftId > 0 Then rtFilter.wftId = Me.thisBook.wftId
-            m_oRuleInsDetails = SimpleQry.GetRuleInsDetails(rtFilter, Me.thisConn.m_stateForEsCore3)
+            If Me.sgWSKCfx6A.wftId > 0 Then rtFilter.wftId = Me.sgWSKCfx6A.wftId
+            EJaSNdGJVJ = SimpleQry.GetRuleInsDetails(rtFilter, Me.UdiSM0F8q5.m_stateForEsCore3)
         End Sub
 
 
         Private Sub LoadTriggerRules()
             Dim oParams As New CLDBCommon.cESParams
-            oParams.SetText(0, "", thisBook.RtId, False, False, Nothing)
+            oParams.SetText(0, "", sgWSKCfx6A.RtId, False, False, Nothing)
             oParams.SetText(1, "", "" & CStr(1) & "", False, False, Nothing)
             Dim oRs As CLDBCommon.IESRecordset
             Dim sSql As String = ""
@@ -432,8 +422,8 @@ Namespace ESWeb10.ESWeb10
             sSql &= ""
             ' The parameter positions depend on wftId. With a positive wftId the later values
             ' occupy slots 3 to 5, and without it slots 2 and 3.
-            If thisBook.wftId > 0 Then
-                oParams.SetInt(2, "", thisBook.wftId, False, Nothing)
+            If sgWSKCfx6A.wftId > 0 Then
+                oParams.SetInt(2, "", sgWSKCfx6A.wftId, False, Nothing)
                 sSql &= ""
             End If
             sSql &= ""
@@ -444,18 +434,18 @@ Namespace ESWeb10.ESWeb10
             sSql &= ""
             sSql &= ""
             sSql &= ""
-            If thisBook.wftId > 0 Then
-                oParams.SetText(3, "", thisBook.RtId, False, False, Nothing)
+            If sgWSKCfx6A.wftId > 0 Then
+                oParams.SetText(3, "", sgWSKCfx6A.RtId, False, False, Nothing)
                 oParams.SetText(4, "", "" & CStr(5) & "", False, False, Nothing)
-                oParams.SetInt(5, "", thisBook.wftId, False, Nothing)
+                oParams.SetInt(5, "", sgWSKCfx6A.wftId, False, Nothing)
                 sSql &= ""
             Else
-                oParams.SetText(2, "", thisBook.RtId, False, False, Nothing)
+                oParams.SetText(2, "", sgWSKCfx6A.RtId, False, False, Nothing)
                 oParams.SetText(3, "", "" & CStr(5) & "", False, False, Nothing)
             End If
             sSql = "" & sSql & ""
             sSql &= ""
-            oRs = m_oDba.ExecQuery(sSql, oParams, Nothing)
+            oRs = Y2SSopIHnn.ExecQuery(sSql, oParams, Nothing)
             Dim dRules As Dictionary(Of String, String)
             Dim sKey As String, sValue As String
             ' The Using block disposes the recordset, including on the early exit when there are
@@ -480,7 +470,7 @@ Namespace ESWeb10.ESWeb10
                 For Each sKey In dRules.Keys
                     ' Each key is split back into its table part and its field part to find the
                     ' field that receives the combined rule.
-                    Dim oFld As xlField = m_oTabs.item(Split(sKey, "")(0))(Split(sKey, "")(1))
+                    Dim oFld As xlField = y3ASUkfBhP.item(Split(sKey, "")(0))(Split(sKey, "")(1))
                     oFld.triggerRule = dRules(sKey)
                 Next
             End Using

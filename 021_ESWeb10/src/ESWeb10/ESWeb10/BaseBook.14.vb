@@ -319,7 +319,6 @@ Namespace ESWeb10.ESWeb10
             f_fldIsNotNull = b
         End Function
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.12.vb holds the built copy
         ''' <summary>
         ''' 只保存数据到数据库中自定义的表中
         ''' </summary>
@@ -381,7 +380,6 @@ Label_Err:
             End If
             Resume Label_Exit
         End Function
-#End If
 
         Friend Function Update1LnrTableForValScp(ByVal tb As xlTable, Optional ByVal sc As String = "") As Boolean
 

@@ -21,14 +21,14 @@ Partial Public Class BaseBook
         Dim bindFldId As Integer
         Dim oBind As ESRtFldStd_BindTo
         Dim oEnum As IEnumerator
-        Dim fld As xlField = m_oTabs.GetFld(fldId)
+        Dim fld As xlField = y3ASUkfBhP.GetFld(fldId)
         Dim tp As xlTable = CType(fld.Parent, xlTable)
         oParams = New cESParams
         oInsRowParams = New cESParams
         oInsCellParams = New cESParams
         arrValues = Split(bindValues, "")
         oKeyParams = New cESParams
-        oKeyParams.SetText(0, "", thisBook.kk)
+        oKeyParams.SetText(0, "", sgWSKCfx6A.kk)
         hashTabs = New Hashtable
         Dim bindFld As xlField
         Dim bindTp As xlTable
@@ -44,7 +44,7 @@ Partial Public Class BaseBook
             oBind = fld.m_oFldIdBinds.Item(i)
             bindFldId = oBind.BindRtfId
             If bindFldId <> 0 Then
-                bindFld = m_oTabs.GetFld(bindFldId)
+                bindFld = y3ASUkfBhP.GetFld(bindFldId)
                 bindTp = CType(bindFld.Parent, xlTable)
                 ' bindValues must hold at least ten values, one for each slot 0 to 9 in slot
                 ' order. Fewer raises an index error.
@@ -63,28 +63,28 @@ Partial Public Class BaseBook
                     ' position, so the updates below act on exactly one row for this key. Fixed
                     ' tables keep their existing row.
                     If bindTp.Style <> CESEnum_TabStyle.esFixed Then
-                        m_oDba.DeleteTable(tabName, oKeyParams)
-                        oInsRowParams.SetText(0, "", thisBook.kk)
+                        Y2SSopIHnn.DeleteTable(tabName, oKeyParams)
+                        oInsRowParams.SetText(0, "", sgWSKCfx6A.kk)
                         oInsRowParams.SetInt(1, "", 1)
-                        oInsCellParams.SetText(0, "", thisBook.kk)
+                        oInsCellParams.SetText(0, "", sgWSKCfx6A.kk)
                         oInsCellParams.SetInt(1, "", 1)
                         If bindTp.Style = CESEnum_TabStyle.esRowList Then
                             ' The stored row number is relative to the table's range. Editing
                             ' sheet row 12 in a table starting at row 10 stores row 3.
                             oInsRowParams.SetInt(2, "", rowIndex - bindTp.rng.r1 + 1)
-                            m_oDba.InsertTable(tabName, oInsRowParams)
+                            Y2SSopIHnn.InsertTable(tabName, oInsRowParams)
                         ElseIf bindTp.Style = CESEnum_TabStyle.esColList Then
                             oInsRowParams.SetInt(2, "", colIndex - bindTp.rng.c1 + 1)
-                            m_oDba.InsertTable(tabName, oInsRowParams)
+                            Y2SSopIHnn.InsertTable(tabName, oInsRowParams)
                         Else
                             oInsCellParams.SetInt(2, "", rowIndex - bindTp.rng.r1 + 1)
                             oInsCellParams.SetInt(3, "", colIndex - bindTp.rng.c1 + 1)
-                            m_oDba.InsertTable(tabName, oInsCellParams)
+                            Y2SSopIHnn.InsertTable(tabName, oInsCellParams)
                         End If
                     End If
                 End If
                 oParams.Clear()
-                Select Case dbType_(bindFld.BaseType)
+                Select Case uaES18IDXV(bindFld.BaseType)
                     Case ESDataTypes.esDate
                         oParams.SetDate(0, bindFld.LocalName, CDate(value))
                     Case ESDataTypes.esDouble
@@ -92,7 +92,7 @@ Partial Public Class BaseBook
                     Case ESDataTypes.esText
                         oParams.SetText(0, bindFld.LocalName, CStr(value))
                 End Select
-                m_oDba.UpdateTable(tabName, oParams, oKeyParams)
+                Y2SSopIHnn.UpdateTable(tabName, oParams, oKeyParams)
             End If
         Next
 
@@ -110,7 +110,7 @@ Partial Public Class BaseBook
         tabList = ""
         While oEnum.MoveNext()
             oEntry = oEnum.Current
-            pubfunc.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
+            PubWeb.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
             oEntry = Nothing
         End While
 
@@ -125,8 +125,8 @@ Partial Public Class BaseBook
             oRules = New Rules
             ' Rules may set bCancel and bRefresh. A failing rule records its error and returns
             ' False after the table writes have already been made.
-            If Not oRules.Rule_Apply("", ruleIds, Nothing, thisConn, Nothing, Me, bCancel, bRefresh, False, fld.sheetId, rowIndex, colIndex, -1, -1) Then
-                SetErr(m_err, CStr(oRules.errNumber), oRules.errDescription, "")
+            If Not oRules.Rule_Apply("", ruleIds, Nothing, UdiSM0F8q5, Nothing, Me, bCancel, bRefresh, False, fld.sheetId, rowIndex, colIndex, -1, -1) Then
+                SetErr(DhDSLOYbDl, CStr(oRules.errNumber), oRules.errDescription, "")
                 Return False
             End If
         End If
@@ -135,7 +135,7 @@ Partial Public Class BaseBook
 
     Friend Sub FillTableFromDb(ByVal tp As xlTable, Optional ByVal bRefresh As Boolean = False, Optional ByVal fldList As String = "", Optional ByVal fldIds As String = "", Optional ByVal lockedFldIds As String = "", Optional ByVal bFillStyle As Boolean = False, Optional ByVal bFillFormula As Boolean = False, Optional ByVal bProtectOthers As Boolean = False)
         Dim oParams As cESParams = New cESParams
-        oParams.SetText(0, "", thisBook.kk)
+        oParams.SetText(0, "", sgWSKCfx6A.kk)
         Dim i As Integer
         Dim sheetRows As ArrayList
         Dim bLocked As Boolean, bInFldIds As Boolean, bProtect As Boolean
@@ -145,7 +145,7 @@ Partial Public Class BaseBook
         Dim fldName As String
         Dim value As Object
 
-        Using rs As IESRecordset = m_oDba.SelectTable("" & CStr(tp.tabId), CStr(IIf(Len(fldList) > 0, fldList, tp.fldsList)), oParams)
+        Using rs As IESRecordset = Y2SSopIHnn.SelectTable("" & CStr(tp.tabId), CStr(IIf(Len(fldList) > 0, fldList, tp.fldsList)), oParams)
             ' With no stored row, the sheet keeps whatever it already shows.
             If rs.eof Then
                 Exit Sub
@@ -166,13 +166,13 @@ Partial Public Class BaseBook
                     ' Protection is decided before the web-login check below. A field locked only
                     ' because of its LocType still gets protection when bProtectOthers is set.
                     bProtect = bProtectOthers AndAlso Not bLocked
-                    If fld.LocType <> 0 And thisConn.loginType = CESEnum_LoginType.esWeb Then
+                    If fld.LocType <> 0 And UdiSM0F8q5.loginType = CESEnum_LoginType.esWeb Then
                         bLocked = True
                     End If
                     value = rs.fields(i, "")
                     ' Only the top-left cell of the field's range receives the value.
                     hashCell = CType(sheetRows(fld.rng.r1)(fld.rng.c1), Hashtable)
-                    ProcOneCell_(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
+                    RAcldhpTdQ(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
                 End If
             Next
         End Using
@@ -192,7 +192,7 @@ Partial Public Class BaseBook
         ' With a field list, the result is True only when one of the table's field ids is in it.
         ' Otherwise it falls through with False.
         For i = 0 To tp.Fields.Count - 1
-            If pubfunc.f_itemExists(CStr(tp.Fields.Item(i).Id), fldids, "") Then Return True
+            If PubWeb.f_itemExists(CStr(tp.Fields.Item(i).Id), fldids, "") Then Return True
         Next
 
     End Function
@@ -204,7 +204,7 @@ Partial Public Class BaseBook
         If fld Is Nothing Then Exit Sub
 
         rng = New xlRng
-        rng.setRng(rowIndex, colIndex, -1, -1, sheetId)
+        rng.Tv9JPRD5Xc(rowIndex, colIndex, -1, -1, sheetId)
         CreateTriggeredAutoIds(fld.TriggerAutoId, TryCast(fld.Parent, xlTable).LocalName, True, rng)
     End Sub
 
@@ -239,13 +239,13 @@ Partial Public Class BaseBook
         ' Hashtable order is not defined, so the group order in queryGroup can differ between
         ' calls.
         For Each item In hash.Keys
-            pubfunc.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
+            PubWeb.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
         Next
 
         qry = New cESM
-        qry.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
+        qry.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
         pCreatedAutoId = ""
-        If Not qry.CreAutoIdBeforeSave(thisBook.kk, thisBook.RtId, thisBook.wftId, thisBook.RcId, thisBook.WiId, pCreatedAutoId, queryGroup, 0) Then
+        If Not qry.CreAutoIdBeforeSave(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, sgWSKCfx6A.wftId, sgWSKCfx6A.RcId, sgWSKCfx6A.WiId, pCreatedAutoId, queryGroup, 0) Then
             ' A failed generation raises, and the refresh below is then skipped.
             Err.Raise(qry.ErrNumber, Description:=qry.ErrDescription)
         End If
@@ -262,7 +262,7 @@ Partial Public Class BaseBook
         If fld Is Nothing Then Exit Sub
 
         rng = New xlRng
-        rng.setRng(rowIndex, colIndex, -1, -1, sheetId)
+        rng.Tv9JPRD5Xc(rowIndex, colIndex, -1, -1, sheetId)
         CreateTriggeredBarcodes(fld.TriggerEncode, TryCast(fld.Parent, xlTable).LocalName, True, rng)
     End Sub
 
@@ -292,7 +292,7 @@ Partial Public Class BaseBook
         Next
 
         For Each item In hash.Keys
-            pubfunc.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
+            PubWeb.f_appItemToList(CStr(item + "" + hash(item)), queryGroup, "", True)
         Next
         ' The list is copied before AppendBarcodeSize rewrites queryGroup by reference. The
         ' refresh below uses the list without sizes.
@@ -300,8 +300,8 @@ Partial Public Class BaseBook
         AppendBarcodeSize(queryGroup)
 
         qry = New cESM
-        qry.Connect(thisConn.m_stateForEsCore3, "", thisConn.localDBKey)
-        If Not qry.CreBarcode(thisBook.kk, thisBook.RtId, thisBook.wftId, thisBook.RcId, queryGroup) Then
+        qry.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
+        If Not qry.CreBarcode(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, sgWSKCfx6A.wftId, sgWSKCfx6A.RcId, queryGroup) Then
             Err.Raise(qry.ErrNumber, Description:=qry.ErrDescription)
         End If
         If Not String.IsNullOrEmpty(pCreatedEncode) Then
@@ -338,7 +338,7 @@ Partial Public Class BaseBook
             newvalue = ""
             For j = 0 To n
                 tempstr = tempstr2(j) + "$" + CStr(longth) + "x" + CStr(heigth)
-                pubfunc.f_appItemToList(tempstr, newvalue, "", True)
+                PubWeb.f_appItemToList(tempstr, newvalue, "", True)
 
             Next
             ' A key that repeats across entries makes Add throw.
@@ -352,34 +352,24 @@ Partial Public Class BaseBook
         End If
     End Sub
 
-    ''' <summary>The template's workflow row (ES_WorkFlow) that LoadWorkFlowInfo reads.</summary>
-    Private Structure WorkFlowInfo
-        Dim RefNodeId As String
-        Dim RefCcId As String
-        Dim RefPrpIns As String
-        Dim RefSubTpIns As String
-        Dim BookmarkCodes As String
-        Dim WFType As Integer
-    End Structure
-
     Private Sub LoadWorkFlowInfo()
         Dim arr As CLDBCommon.cESParams = New CLDBCommon.cESParams
         Dim rs As CLDBCommon.IESRecordset
-        arr.SetText(0, ESCore.ConstKeyNodeID_RootNode, thisBook.RtId)
-        arr.SetInt(1, ESCore.ConstKeyWFID, thisBook.wftId)
-        rs = m_oDba.SelectTable("ES_WorkFlow", "RefNodeID,RefCcId,RefPrpIns,RefSubTpIns,BookmarkCodes,WFType", arr)
+        arr.SetText(0, ESCore.ConstKeyNodeID_RootNode, sgWSKCfx6A.RtId)
+        arr.SetInt(1, ESCore.ConstKeyWFID, sgWSKCfx6A.wftId)
+        rs = Y2SSopIHnn.SelectTable("ES_WorkFlow", "RefNodeID,RefCcId,RefPrpIns,RefSubTpIns,BookmarkCodes,WFType", arr)
         Using rs
             With rs
                 ' With no workflow row, the fields of PZFSQxFnY5 keep their previous values.
                 If .eof = True Then Exit Sub
                 ' Indexes 0 to 4 follow the column order in the select list above. WFType is read
                 ' by name.
-                PZFSQxFnY5.RefNodeId = CStr(.fields(0))
-                PZFSQxFnY5.RefCcId = CStr(.fields(1))
-                PZFSQxFnY5.RefPrpIns = CStr(.fields(2))
-                PZFSQxFnY5.RefSubTpIns = CStr(.fields(3))
-                PZFSQxFnY5.BookmarkCodes = CStr(.fields(4))
-                PZFSQxFnY5.WFType = CInt(.fields("WFType"))
+                PZFSQxFnY5.EKhSzuZfq6 = CStr(.fields(0))
+                PZFSQxFnY5.HIuc6Tjum7 = CStr(.fields(1))
+                PZFSQxFnY5.XaocabqL0p = CStr(.fields(2))
+                PZFSQxFnY5.qOTclPyrtG = CStr(.fields(3))
+                PZFSQxFnY5.OoIcSO2ODt = CStr(.fields(4))
+                PZFSQxFnY5.fbucchm5sp = CInt(.fields("WFType"))
             End With
         End Using
     End Sub
@@ -392,7 +382,6 @@ Partial Public Class BaseBook
         oErr.Source = PubWeb.push(source, oErr.Source)
     End Sub
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.15.vb holds the built copy
     Public Function CreateRcFile(ByVal rootPath As String, ByVal saveCase As Boolean, ByRef err As String, ByVal ruleIds As String) As String
         Dim sRuleName As String = Nothing
         Dim oCasePic As ESCasePic
@@ -457,7 +446,6 @@ Partial Public Class BaseBook
         End If
         Return rcFileName
     End Function
-#End If
 End Class
 
 

@@ -230,7 +230,6 @@ Partial Public Class BaseBook
 
     End Sub
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.2.vb holds the built copy
     ''' <summary>
     ''' 開案只顯示有值資料,若無則顯示最後9999999
     ''' </summary>
@@ -275,7 +274,6 @@ Partial Public Class BaseBook
             Me.A1rStFgRAH(rngNames, rngFormula, False, Nothing)
         End If
     End Sub
-#End If
 
 #End Region
 
@@ -456,7 +454,7 @@ Partial Public Class BaseBook
                 fldRng = Me.NmelrBObnY(fld, tabStyle, recCount, startRow, 0, 1)
                 recIdx = -1
 
-                fldRng.getRngInfo(rowStart, colStart, rowEnd, colEnd, -1)
+                fldRng.k9VJFnKCl1(rowStart, colStart, rowEnd, colEnd, -1)
                 If oTab.Style = CESEnum_TabStyle.TrnVer Then
                     colIdx = colStart
                     ' Each cell in the range takes the next record, so the range must span no more
@@ -470,7 +468,7 @@ Partial Public Class BaseBook
                         ' Cells holding TmpVal or formula keep their value and are not overwritten
                         ' from the database.
                         If Not cell.ContainsKey("TmpVal") AndAlso Not cell.ContainsKey("formula") Then
-                            Me.ProcOneCell_(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
+                            Me.RAcldhpTdQ(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
                         End If
                     Next
                 Else
@@ -483,7 +481,7 @@ Partial Public Class BaseBook
                         cell = rowCells.Item(colIdx)
                         'insert each field, each corresponding cell from .rs.
                         If Not cell.ContainsKey("TmpVal") AndAlso Not cell.ContainsKey("formula") Then
-                            Me.ProcOneCell_(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
+                            Me.RAcldhpTdQ(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
                         End If
                     Next
                 End If

@@ -14,9 +14,7 @@ Namespace ESWeb10.ESWeb10
         ''' Its IsReadOnly flag picks each input cell's default edit style and overrides explicit
         ''' styles in SaveInputOut.
         ''' </summary>
-#If DUPLICATE_COPY Then ' the book's thisBook (011's BaseBook.vb)
         Private sgWSKCfx6A As BookProp
-#End If
 #End Region
 
         ' Display information
@@ -263,13 +261,13 @@ Namespace ESWeb10.ESWeb10
                     colend = CInt(itrStype.GetAttribute("tc"))
                     vstrCL = CInt(itrStype.GetAttribute("cl"))
                     ' When the book is read-only, the default style is cantEdit.
-                    stylein = CType(IIf(thisBook.IsReadOnly, editStyle.cantEdit, editStyle.textbox), editStyle)
+                    stylein = CType(IIf(sgWSKCfx6A.IsReadOnly, editStyle.cantEdit, editStyle.textbox), editStyle)
                     If itrStype.Attributes.GetNamedItem("STYLE") IsNot Nothing AndAlso itrStype.GetAttribute("STYLE") <> "" Then
 
                         stylein = CType(CInt(itrStype.GetAttribute("STYLE")), editStyle)
                         ' An explicit STYLE above -1 is forced to cantEdit when the book is
                         ' read-only. Negative styles are kept.
-                        If thisBook.IsReadOnly And CInt(stylein) > -1 Then
+                        If sgWSKCfx6A.IsReadOnly And CInt(stylein) > -1 Then
                             stylein = editStyle.cantEdit
                             itrStype.SetAttribute("SUPVAL2", CStr(CInt(stylein)))
                         End If

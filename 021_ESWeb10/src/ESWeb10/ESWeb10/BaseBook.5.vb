@@ -12,9 +12,7 @@ Imports CLDBCommon
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
-#If DUPLICATE_COPY Then ' the book's m_oDba (011's BaseBook.vb)
     Private Y2SSopIHnn As CLDBCommon.IDBAccessor
-#End If
     Private eZcSRqCkxX As Boolean
 
     Private Sub SaveKeyFieldPos(ByRef oProp_ _
@@ -24,12 +22,12 @@ Partial Public Class BaseBook
         Dim cmdTmp As New CLDBCommon.cESParams
         ' sKeyFromLeftRightField
         cmdTmp.SetText(0, "Key",
-            thisBook.kk, False, False, Nothing)
+            sgWSKCfx6A.kk, False, False, Nothing)
         cmdTmp.SetText(1, "F5",
             sKey, False, False, Nothing)
         ' No matching row for this book key and field means neither the property nor the stored
         ' position is touched.
-        Dim rs As CLDBCommon.IESRecordset = Me.m_oDba.SelectTable(
+        Dim rs As CLDBCommon.IESRecordset = Me.Y2SSopIHnn.SelectTable(
             "titbFormOrderFields", "F2", cmdTmp, Nothing, Nothing, Nothing)
         Using rs
             If rs.eof Then
@@ -51,7 +49,7 @@ Partial Public Class BaseBook
         cmd.SetInt(1, "ColNum", nColNum, False, Nothing)
 
         ' cmdTmp is reused as the filter, so only the row selected above gets RowNum and ColNum.
-        Me.m_oDba.UpdateTable(
+        Me.Y2SSopIHnn.UpdateTable(
             "titbFormOrderFields", cmd, cmdTmp, Nothing, Nothing, Nothing)
     End Sub
 
@@ -61,12 +59,12 @@ Partial Public Class BaseBook
         Dim cmdTmp As New CLDBCommon.cESParams
         ' sKeyFromLeftRightField
         cmdTmp.SetText(0, "Key",
-            thisBook.kk, False, False, Nothing)
+            sgWSKCfx6A.kk, False, False, Nothing)
         cmdTmp.SetText(1, "F5",
             sKey, False, False, Nothing)
         Dim sKeyFromLeftRightField As String = ""
         Dim CustomValid As String = ""
-        Dim rs As CLDBCommon.IESRecordset = Me.m_oDba.SelectTable(
+        Dim rs As CLDBCommon.IESRecordset = Me.Y2SSopIHnn.SelectTable(
             "titbFormOrderFields", "F2,F7", cmdTmp, Nothing, Nothing, Nothing)
         Using rs
             If rs.eof Then
@@ -99,7 +97,7 @@ Partial Public Class BaseBook
         cmd.SetInt(0, "RowNum", nRowNum, False, Nothing)
         cmd.SetInt(1, "ColNum", nColNum, False, Nothing)
 
-        Me.m_oDba.UpdateTable(
+        Me.Y2SSopIHnn.UpdateTable(
             "titbFormOrderFields", cmd, cmdTmp, Nothing, Nothing, Nothing)
     End Sub
 
@@ -138,7 +136,7 @@ Partial Public Class BaseBook
                     fCmd = "Select * From titbCalcValue with (index(PK_titbCalcValue)) where KeyName="
                     fCmd += "@KeyName"
                     cmdTmp.SetText(0, "KeyName",
-                        thisBook.kk, False, False, Nothing)
+                        sgWSKCfx6A.kk, False, False, Nothing)
                     cmdTmp.SetText(1, "CustomCalcType",
                         CustomCalcType, False, False, Nothing)
                     cmdTmp.SetText(2, "CurValue",
@@ -146,7 +144,7 @@ Partial Public Class BaseBook
                     Dim oValues() As String =
                         {fCmd, "", "", "", "@CustomCalcType", "", "@CurValue", ""}
                     fCmd = String.Concat(oValues)
-                    rs = Me.m_oDba.ExecQuery(fCmd, cmdTmp, Nothing)
+                    rs = Me.Y2SSopIHnn.ExecQuery(fCmd, cmdTmp, Nothing)
                     Using rs
                         If Not rs.eof Then
                             ' A zero in the first column of the first row clears the value and
@@ -319,7 +317,6 @@ Partial Public Class BaseBook
         End With
     End Sub
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.5.vb holds the built copy
     Public Sub expandForm(ByVal insertFlag As String, ByVal insertRowNum As Integer, ByVal CopyFromRc As Integer, ByVal tNode As System.Xml.XmlElement, Optional ByVal insertBlankRow As Boolean = True, Optional ByVal CallOnOpenCase As Boolean = False)
         eZcSRqCkxX = True
         Dim bSameRc As Boolean, bMerged As Boolean
@@ -389,13 +386,12 @@ Partial Public Class BaseBook
             HY5lQ0ulgl(True, insertFlag, CInt(IIf(CopyFromRc < nMaxRc, CopyFromRc + 1, CopyFromRc)), CInt(IIf(CopyFromRc < nMaxRc, insertRowNum, insertRowNum + 1)), nSheet + 1)
         End If
     End Sub
-#End If
 
     Private Function SetMergeFields(ByVal sFlds As String, ByVal bMerge As Boolean) As Boolean
         Dim arrFlds() As String
         Dim bFound As Boolean = False
         ' A hidden book or an empty list returns False without touching any field.
-        If Not thisBook.Visible Then
+        If Not sgWSKCfx6A.Visible Then
             Return bFound
         End If
         If String.IsNullOrEmpty(sFlds) Then

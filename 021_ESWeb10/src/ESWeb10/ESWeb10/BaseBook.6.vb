@@ -69,9 +69,9 @@ Partial Public Class BaseBook
 			tab = CType(fld.Parent, xlTable)
 			' Only the first tab node of each table sets its range and RecNum; for example, rows 5
 			' to 8 give RecNum 4.
-			If pubfunc.f_itemExists(tab.LocalName, itemList, gs_SEPARATOR_DEFAULT) Then 'same tab id already done
+			If PubWeb.f_itemExists(tab.LocalName, itemList, gs_SEPARATOR_DEFAULT) Then 'same tab id already done
 			Else
-				pubfunc.f_appItemToList(tab.LocalName, itemList, gs_SEPARATOR_DEFAULT, True)
+				PubWeb.f_appItemToList(tab.LocalName, itemList, gs_SEPARATOR_DEFAULT, True)
 				If tab.Style = CESEnum_TabStyle.kCESTab_Horizontal Then
 					tab.rng.r1 = fld.rng.r1
 					tab.rng.r2 = fld.rng.r2
@@ -154,7 +154,7 @@ Partial Public Class BaseBook
 			fld = CType(toInsertNdeList.Item(itemIdx), Hashtable)
 			' Indexes already recorded as part of an earlier field's group are not handled again;
 			' the edit style changes below still apply to them.
-			If pubfunc.f_itemExists(CStr(itemIdx), itemList, gs_SEPARATOR_DEFAULT) Then
+			If PubWeb.f_itemExists(CStr(itemIdx), itemList, gs_SEPARATOR_DEFAULT) Then
 			Else
 				If fld.ContainsKey(gs_EXBYD) OrElse fld.ContainsKey(gs_EXBYD2) Then
 					dorForExbyd(fld, origCopyNdelist, copiedNdeList, toInsertNdeList, itemList, afterIdx, itemIdx, offset2copy)
@@ -247,7 +247,7 @@ Partial Public Class BaseBook
 
 	Private Sub dorForExbyd(ByRef cfld As Hashtable, ByRef origCopyNdelist As ArrayList, ByRef ndelit As ArrayList, ByRef ndelit2 As ArrayList, ByRef itemList As String, ByVal afterIdx As Integer, ByVal aryIdx As Integer, ByVal offset2Cop As Integer)
 		'study phin.6\Civil.Union.Civil.Registry.LINK.book
-		If pubfunc.f_itemExists(CStr(aryIdx), itemList, gs_SEPARATOR_DEFAULT) Then
+		If PubWeb.f_itemExists(CStr(aryIdx), itemList, gs_SEPARATOR_DEFAULT) Then
 			Exit Sub
 		End If
 
@@ -325,7 +325,7 @@ Partial Public Class BaseBook
 
 		' itemList holds base record indexes across all lines, so a base's EXBYD grows by
 		' numToInsert only once, even when several lines reach it.
-		If Not pubfunc.f_itemExists(CStr(baseRecIdx), itemList, gs_SEPARATOR_DEFAULT) Then
+		If Not PubWeb.f_itemExists(CStr(baseRecIdx), itemList, gs_SEPARATOR_DEFAULT) Then
 			infld.Item(gs_EXBYD) = infld.Item(gs_EXBYD) + numToInsert
 			If itemList.Length > 0 Then
 				itemList = itemList & gs_SEPARATOR_DEFAULT

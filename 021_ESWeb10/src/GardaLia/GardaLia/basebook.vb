@@ -4,9 +4,8 @@ Imports ES.ESCore10
 Imports System.Xml
 Imports CLDBCommon
 
-Namespace ESWeb10.ESWeb10
+Namespace GardaLia.GardaLia
 Partial Public Class BaseBook
-#If DUPLICATE_COPY Then ' the book's thisBook, moArrV, moSheetInfo, m_err, m_oTabs and m_oDba (011's BaseBook.vb)
     Private wb As BookProp
 
     ''' <summary>
@@ -26,7 +25,6 @@ Partial Public Class BaseBook
     Private m_xlTables As xlTables
 
     Private m_dbAccessor As IDBAccessor
-#End If
 
     ''' <summary>
     ''' 根据列规则,填充某一数据表
@@ -145,7 +143,7 @@ Partial Public Class BaseBook
 
                 ' Unprotect and the later ProtectEmptyMergeCell run as a pair, and only when the
                 ' workbook is visible.
-                If oComp.isMerge = True AndAlso Me.thisBook.Visible Then
+                If oComp.isMerge = True AndAlso Me.wb.Visible Then
                     ' 处理合并单元格
                     Me.Unprotect(oRng, styleTmp)
                 End If
@@ -176,7 +174,7 @@ Partial Public Class BaseBook
                     Me.autoFillCell(hashtable1, CType(value, String), oComp, isCreate, iSheetId, ivRow, ivCol, bExc, _
                                      False, "", 0, False, False, False, False, True, bOK)
                 Next
-                If oComp.isMerge = True AndAlso Me.thisBook.Visible Then
+                If oComp.isMerge = True AndAlso Me.wb.Visible Then
                     ProtectEmptyMergeCell(oRng, styleTmp, False, Nothing)
                 End If
             Next
@@ -191,10 +189,10 @@ Partial Public Class BaseBook
     Friend Sub fillAddTable(ByVal psTabName As String, ByVal psWhere As String)
         Dim ivSheet As xlTable
         Dim lvRows As Long
-        ivSheet = Me.m_oTabs.item(psTabName)
+        ivSheet = Me.m_xlTables.item(psTabName)
 
         If Not Me.SetSheet(ivSheet, "", False, Nothing, False) Then
-            Err.Raise(m_err.Number, , m_err.Description)
+            Err.Raise(m_udtErrInfo.Number, , m_udtErrInfo.Description)
         End If
         ' A table with no rows needs no filling.
         If ivSheet.MaxRn = 0 Then
@@ -238,14 +236,14 @@ Partial Public Class BaseBook
         End If
         Dim vcSqlParams As cESParams
         vcSqlParams = New cESParams
-        vcSqlParams.SetText(0, "TabName", Me.thisBook.kk, False, False, Nothing)
+        vcSqlParams.SetText(0, "TabName", Me.wb.kk, False, False, Nothing)
 
         Dim rsTmp As IESRecordset
         Dim sSql As String = "select iRow,iCol,iState,sWhereSql,"
         sSql &= "CyWhereSqlEx,bSheetProc "
         sSql &= "from CALCTABPROC where RefID=#TabName#"
 
-        rsTmp = Me.m_oDba.ExecQuery(sSql, vcSqlParams, Nothing)
+        rsTmp = Me.m_dbAccessor.ExecQuery(sSql, vcSqlParams, Nothing)
         Using rsTmp
             ' With no records the method returns before the bProc reset below, so that update only
             ' runs when rows were processed.
@@ -260,7 +258,7 @@ Partial Public Class BaseBook
                                 rsTmp.fields("bSheetProc") <> 0, pbOnlySave, bChanged)
                 ' Only records whose cells actually changed are added to the context.
                 If bChanged Then
-                    pubfunc.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
+                    PubWeb.f_appItemToList("" & rsTmp.fields(""), sContext, "", True)
                 End If
                 rsTmp.MoveNext()
             Loop
@@ -268,7 +266,7 @@ Partial Public Class BaseBook
 
         ' bProc is cleared for every record of this workbook, whether or not it changed.
         sSql = "update CALCTABPROC set bProc=0 where RefID=#TabName#"
-        Me.m_oDba.ExecSql(sSql, vcSqlParams, Nothing, False, Nothing)
+        Me.m_dbAccessor.ExecSql(sSql, vcSqlParams, Nothing, False, Nothing)
     End Sub
 
     ''' <summary>
@@ -285,9 +283,9 @@ Partial Public Class BaseBook
         Dim oFld As xlField
         ' The table is looked up by its id as text. If no table matches, the field is found
         ' globally and its parent table is used.
-        Dim oTable As xlTable = Me.m_oTabs.item("" & CStr(iTabId))
+        Dim oTable As xlTable = Me.m_xlTables.item("" & CStr(iTabId))
         If oTable Is Nothing Then
-            oFld = Me.m_oTabs.GetFld(iFldId)
+            oFld = Me.m_xlTables.GetFld(iFldId)
             If oFld Is Nothing Then
                 Exit Sub
             End If
@@ -351,14 +349,14 @@ Partial Public Class BaseBook
     Friend Sub updateCState(ByRef pcTabObj As xlTable)
         Dim poCParams As cESParams
         poCParams = New cESParams
-        poCParams.SetText(0, "TabName", Me.thisBook.kk, False, False, Nothing)
+        poCParams.SetText(0, "TabName", Me.wb.kk, False, False, Nothing)
 
         Dim ivSql As String
 
         ' Single quotes are doubled so the name stays inside the SQL literal. The workbook key
         ' goes in as a parameter.
         ivSql = "update CALCTABPROC set bState=1 where RefID=#TabName# and WBName='" & Replace(pcTabObj.LocalName, "'", "''") & "'"
-        Me.m_oDba.ExecSql(ivSql, poCParams, Nothing, False, Nothing)
+        Me.m_dbAccessor.ExecSql(ivSql, poCParams, Nothing, False, Nothing)
     End Sub
 
     ''' <summary>
