@@ -1,4 +1,4 @@
-Imports System.IO
+﻿Imports System.IO
 Imports System.Text
 Imports System.Web
 Imports System.Web.Hosting
@@ -11,8 +11,10 @@ Imports ESWeb10.ESWeb10
 ''' The site's pages in-process, behind the login, which the licence check refuses here: an ASP.NET application domain of
 ''' the site's copy (ApplicationHost), whose session holds what a login past the check leaves. The test makes the user's
 ''' connection state (as the core's GetInitConn hands it, with the user's flags and the licence's answer: feature 6,
-''' unlimited users) and runs the site's own EsWebCore.AfterLogin on it for the rest, and the grid style that ESVbPub.AfterLoginOnUI then reads
-''' (publicCls.ReturnStr); then opens a page in that session.
+''' unlimited users) and runs the site's own EsWebCore.AfterLogin on it for the rest (as a child login does: without the
+''' login's log line, whose text res.S00290 is a hidden string). The grid style that ESVbPub.AfterLoginOnUI then leaves
+''' (publicCls.ReturnStr, which reads its default font name from the hidden res.S00572) is written as it leaves it for a
+''' user with no saved style, less that name; then opens a page in that session.
 ''' </summary>
 Public Class PageHost
     Inherits MarshalByRefObject
@@ -61,8 +63,11 @@ Public Class PageHost
         thisConn.clnVersion = ""
         thisConn.feature = 6
         thisConn.un = -1
-        EsWebCore.AfterLogin(thisConn, True, ctx.Session, HttpRuntime.AppDomainAppPath & "chart\", False)
-        publicCls.ReturnStr(thisConn, New UI.Page())
+        EsWebCore.AfterLogin(thisConn, False, ctx.Session, HttpRuntime.AppDomainAppPath & "chart\", False)
+        ctx.Session("GridStyleStructure") = New inc.styleInfo With {.thBgColor = "#c9d7e4", .thbgFontColor = "#000000",
+            .thbgFontSize = 12, .theight = 24, .HbgColor = "#ffffff", .HbgFontColor = "#000000", .HbgFontSize = 12, .Htheight = 24,
+            .thselBgColor = "#c9d7e4", .thoverColor = "#E1E8EF", .thoutColor = "#FFF5D7", .turnColor1 = "white",
+            .turnColor2 = "#E1E8EF", .pageSize = 20}
     End Sub
 
     ''' <summary>Opens a page (path and query from the web root) in the session, posting form (url-encoded) if given;

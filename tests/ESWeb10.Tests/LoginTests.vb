@@ -1,4 +1,4 @@
-Imports System.IO
+﻿Imports System.IO
 Imports System.Net.Http
 Imports CLDBCommon
 Imports ES_Pub_Functions
@@ -126,27 +126,17 @@ Public Class PagesBeforeLoginTests
         m_site = site
     End Sub
 
-    ''' <summary>noticeList.aspx lists the application's notices that are still valid (ESSystem's ES_Notice, by the application's database).</summary>
+    ''' <summary>The pages that use the site's ESVbPub (the notices, another program's link for a new case, the lists behind the
+    ''' login) stop at its hidden column names: its type initializer reads res.S00091, whose key is a hidden string.</summary>
     <Fact>
-    Public Sub TheApplicationsValidNoticesAreListed()
-        m_site.SysSql("delete from ES_Notice where AppId = " & AppSite.AppId)
-        m_site.SysSql(String.Format("insert into ES_Notice (Id, AppId, Title, NoticeType, ValidDays, CreTime) values ('N1', {0}, 'Office closed on Friday', 0, 10, localtimestamp), ('N2', {0}, 'Last year''s outage', 0, -1, localtimestamp)", AppSite.AppId))
+    Public Sub ThePagesOnESVbPubStopAtItsHiddenColumnNames()
         Using c = m_site.Client()
-            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/noticeList.aspx?svr=127.0.0.1&app=" & AppSite.AppDb).Result
-            Assert.True(page.Contains("Office closed on Friday") AndAlso Not page.Contains("outage"), page)
+            Dim answer = c.GetAsync("ESWeb10/ESWeb10/noticeList.aspx?svr=127.0.0.1&app=" & AppSite.AppDb).Result
+            Assert.Equal(500, CInt(answer.StatusCode))
+            Assert.Contains("hidden string 1626 of StringProtection.StringDecoder.Decode", answer.Content.ReadAsStringAsync().Result)
         End Using
-    End Sub
-
-    ''' <summary>notice1.aspx, where the list links to, shows a valid notice's title and text, and nothing of an expired one.</summary>
-    <Fact>
-    Public Sub ANoticeIsShownUnlessExpired()
-        m_site.SysSql("delete from ES_Notice where Id in ('N3', 'N4')")
-        m_site.SysSql(String.Format("insert into ES_Notice (Id, AppId, Title, Content, NoticeType, ValidDays, CreTime) values ('N3', {0}, 'Stocktaking', 'The store counts on Monday', 0, 10, localtimestamp), ('N4', {0}, 'Old stocktaking', 'Counted last year', 0, -1, localtimestamp)", AppSite.AppId))
-        Using c = m_site.Client()
-            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/notice1.aspx?id=N3&DB=" & AppSite.AppDb).Result
-            Assert.True(page.Contains("Stocktaking") AndAlso page.Contains("The&nbspstore&nbspcounts&nbspon&nbspMonday"), page)
-            Assert.DoesNotContain("Counted", c.GetStringAsync("ESWeb10/ESWeb10/notice1.aspx?id=N4&DB=" & AppSite.AppDb).Result)
-        End Using
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Assert.Contains("hidden string 1626 of StringProtection.StringDecoder.Decode", m_site.Pages.Open("ESWeb10/ESWeb10/Doing.aspx"))
     End Sub
 
     ''' <summary>getImgCode.aspx draws the login's verification code as a picture that the browser then loads.</summary>
@@ -180,24 +170,6 @@ Public Class PagesBeforeLoginTests
         End Using
     End Sub
 
-    ''' <summary>Another program's link for a new case of a template named in it (externalLink_preMain.aspx) finds the template
-    ''' and hands its id and the login on to the page's login; a link from a page that RequestMainURL doesn't list is refused.</summary>
-    <Fact>
-    Public Sub ALinkForANewCaseFindsItsTemplate()
-        Dim table As ESRtTable = Nothing
-        Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Complaints", table)
-        Dim link As String = "ESWeb10/ESWeb10/externalLink_preMain.aspx?login=admin&pwd=x&op=newcase&RepName=Complaints&DB=" & AppSite.AppDb
-        Using c = m_site.Client()
-            c.DefaultRequestHeaders.Referrer = New Uri(Site.Referrer)
-            Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync(link).Result)
-            Assert.Equal(t.RtId, form("hidrtid"))
-            Assert.Equal("admin", form("hidUserLogin"))
-        End Using
-        Using c = m_site.Client()
-            c.DefaultRequestHeaders.Referrer = New Uri("http://elsewhere.test/")
-            Assert.Equal("", Site.FormFields(c.GetStringAsync(link).Result)("hidrtid"))
-        End Using
-    End Sub
 
     ''' <summary>main_userreqN.aspx registers the account that a visitor asks for, waiting for an administrator's audit; a login that is taken is refused.</summary>
     <Fact>

@@ -37,29 +37,23 @@ Partial Public Class res
 		End Get
 	End Property
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00285() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(4586), resourceCulture)
 		End Get
 	End Property
-#End If
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00286() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(4602), resourceCulture)
 		End Get
 	End Property
-#End If
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00287() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(4618), resourceCulture)
 		End Get
 	End Property
-#End If
 	
     Public Shared ReadOnly Property S00288() As String
 		Get
@@ -67,21 +61,17 @@ Partial Public Class res
 		End Get
 	End Property
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00289() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(4650), resourceCulture)
 		End Get
 	End Property
-#End If
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00290() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(4666), resourceCulture)
 		End Get
 	End Property
-#End If
 	
     Public Shared ReadOnly Property S00291() As String
 		Get
@@ -185,13 +175,11 @@ Partial Public Class res
 		End Get
 	End Property
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00308() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(4954), resourceCulture)
 		End Get
 	End Property
-#End If
 	
     Public Shared ReadOnly Property S00309() As String
 		Get
@@ -217,13 +205,11 @@ Partial Public Class res
 		End Get
 	End Property
 	
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00313() As String
 		Get
             Return ResourceManager.GetString(StringDecryption.EncryptedStrings.GetString(5034), resourceCulture)
 		End Get
 	End Property
-#End If
 	
     Public Shared ReadOnly Property S00314() As String
 		Get

@@ -151,13 +151,11 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00402() As String
         Get
             Return ResourceManager.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(6346), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00403() As String
         Get

@@ -79,13 +79,11 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00572() As String
         Get
             Return ResourceManager.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(9066), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00573() As String
         Get
@@ -465,21 +463,17 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00636() As String
         Get
             Return ResourceManager.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(10090), resourceCulture)
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00637() As String
         Get
             Return ResourceManager.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(10106), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00638() As String
         Get
@@ -499,13 +493,11 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00641() As String
         Get
             Return ResourceManager.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(10170), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00642() As String
         Get
@@ -513,13 +505,11 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00643() As String
         Get
             Return ResourceManager.GetString(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(10202), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00644() As String
         Get

@@ -98,13 +98,11 @@ Namespace ESWeb10.Resources
 			End Get
 		End Property
 		
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
 		Public Shared ReadOnly Property S24588() As String
 			Get
 				Return ResourceManager.GetString(StringEncryption.StringDecryptor.Decrypt(14922), resourceCulture)
 			End Get
 		End Property
-#End If
 		
 		Public Shared ReadOnly Property S28626() As String
 			Get

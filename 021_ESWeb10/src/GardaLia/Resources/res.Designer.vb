@@ -17,29 +17,23 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00090() As String
         Get
             Return ResourceManager.GetString(StringProtection.StringDecoder.Decode(1610), resourceCulture)
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00091() As String
         Get
             Return ResourceManager.GetString(StringProtection.StringDecoder.Decode(1626), resourceCulture)
         End Get
     End Property
-#End If
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00092() As String
         Get
             Return ResourceManager.GetString(StringProtection.StringDecoder.Decode(1642), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00093() As String
         Get
@@ -365,13 +359,11 @@ Partial Public Class res
         End Get
     End Property
 
-#If DUPLICATE_COPY Then ' ESWebRes.vb holds the built copy
     Public Shared ReadOnly Property S00147() As String
         Get
             Return ResourceManager.GetString(StringProtection.StringDecoder.Decode(2522), resourceCulture)
         End Get
     End Property
-#End If
 
     Public Shared ReadOnly Property S00148() As String
         Get
