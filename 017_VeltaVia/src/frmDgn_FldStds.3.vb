@@ -462,7 +462,7 @@ ErrHand:
         End If
     End Sub
 
-    Private Sub frmDgn_FldStds_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub frmDgn_FldStds_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         On Error GoTo ErrHand
         ' The connection must be open before InitData reads from the repository.
         m_oRepo.Connect(g_newConnState, "", "")

@@ -548,4 +548,89 @@ Partial Friend Class frmDgn_FldStds
             grdDynamic.Text(grdDynamic.CurrentRowIndex, 15) = 0
         End If
     End Sub
+
+    ' The tree and list options of the current standard's row, written into its hidden columns as RowColChanged reads
+    ' them: 11 multiple choice, 15 values outside the tree allowed, 16 what a tree returns, 17 distinct from the case's
+    ' own value, 18 ticking a node ticks those below it, 19 a list's values outside it allowed.
+    Private Sub chkNoMatchTree_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkNoMatchTree.CheckedChanged
+        If Me.grdDynamic.CurrentRow Is Nothing Then Exit Sub
+        grdDynamic.Text(grdDynamic.CurrentRowIndex, 15) = IIf(chkNoMatchTree.Checked, 1, 0)
+    End Sub
+
+    Private Sub chkTreeMultiSel_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkTreeMultiSel.CheckedChanged
+        ' Descendants are ticked with a node only where several nodes can be ticked.
+        chkCheckDescendant.Enabled = chkTreeMultiSel.Checked
+        If Not chkTreeMultiSel.Checked Then chkCheckDescendant.Checked = False
+        If m_iRow >= 0 Then grdDynamic.Text(m_iRow, 11) = chkTreeMultiSel.Checked
+    End Sub
+
+    Private Sub chkCheckDescendant_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkCheckDescendant.CheckedChanged
+        If m_iRow >= 0 Then grdDynamic.Text(m_iRow, 18) = IIf(chkCheckDescendant.Checked, "1", "0")
+    End Sub
+
+    Private Sub Radio_text_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Radio_text.CheckedChanged
+        If m_iRow >= 0 Then grdDynamic.Text(m_iRow, 16) = IIf(Radio_text.Checked, "NAME", "KEY")
+    End Sub
+
+    Private Sub chkDistinctFromSelf_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkDistinctFromSelf.CheckedChanged
+        If m_iRow >= 0 Then grdDynamic.Text(m_iRow, 17) = IIf(chkDistinctFromSelf.Checked, 1, 0)
+    End Sub
+
+    Private Sub chkListMia_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkListMia.CheckedChanged
+        If m_iRow < 0 Then Exit Sub
+        grdDynamic.Text(m_iRow, 19) = chkListMia.Checked
+        ' The current field's own row follows the option (SetListProp).
+        For i As Integer = 0 To grdList.RowCount - 1
+            If CStr(grdList.Text(i, 4)) = CStr(Me.m_oRf.Id) Then grdList.Text(i, 5) = Not chkListMia.Checked
+        Next i
+    End Sub
+
+    ''' <summary>Smart match: each table field not yet filled from the list takes the list's field of the same name.</summary>
+    Private Sub btnMatch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMatch.Click
+        If m_iRow < 0 Then Exit Sub
+        Dim obj As ESStdList = GetList(grdDynamic.Text(m_iRow, 5))
+        For i As Integer = 0 To grdList.RowCount - 1
+            If CLng(Val(grdList.Value(i, 1))) <> 0 Then Continue For
+            For rc As Integer = 0 To obj.CountListFld - 1
+                If obj.ListFld(rc).DispName = grdList.Text(i, 3) Then
+                    grdList.Value(i, 1) = CLng(obj.ListFld(rc).FldId)
+                    Exit For
+                End If
+            Next rc
+        Next i
+    End Sub
+
+    ''' <summary>The auto-number's current maximums, shown and, on OK, stored as its starting point.</summary>
+    Private Sub btnInitAutoId_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnInitAutoId.Click
+        Dim oStdAutoId As ESStdAutoId = Nothing
+        Try
+            If Not CMControl.ShowInitAutoId(m_sStdIds, CStr(m_oRf.Id), oStdAutoId) OrElse oStdAutoId Is Nothing Then Exit Sub
+            Dim oRepo As New ESStdAutoIdRepo
+            oRepo.Connect(g_newConnState, "", "")
+            If Not oRepo.InitMax(oStdAutoId) Then Err.Raise(oRepo.ErrNumber, , oRepo.ErrDescription)
+        Catch ex As Exception
+            ErrorControl.EchoError(-1, ex.Message, Me.Text, True, 0)
+        End Try
+    End Sub
+
+    ''' <summary>A content's bound field picked in the barcode's or the card reader's list: its id goes to column 4,
+    ''' which OK saves.</summary>
+    Private Sub grd2dBarcodeBind_SelectedIndexChanged(ByVal rowIndex As Integer, ByVal columnIndex As Integer, ByVal itemData As Object, ByVal text As String) Handles grd2dBarcodeBind.SelectedIndexChanged
+        If columnIndex = 2 Then grd2dBarcodeBind.Text(rowIndex, 4) = itemData
+    End Sub
+
+    Private Sub grdInfoCollection_SelectedIndexChanged(ByVal rowIndex As Integer, ByVal columnIndex As Integer, ByVal itemData As Object, ByVal text As String) Handles grdInfoCollection.SelectedIndexChanged
+        If columnIndex = 2 Then grdInfoCollection.Text(rowIndex, 4) = itemData
+    End Sub
+
+    ''' <summary>A signature is taken on the pad or by handwriting on screen, one of the two.</summary>
+    Private Sub chkSignPad_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkSignPad.CheckedChanged
+        If chkSignPad.Checked Then chkHW.Checked = False
+    End Sub
+
+    ''' <summary>The barcode's use: with an auto-numbered sample flow (1) the barcode's contents are bound to fields;
+    ''' in the receiving flow (2) they are not.</summary>
+    Private Sub optUseType_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optUseType1.CheckedChanged, optUseType2.CheckedChanged
+        grd2dBarcodeBind.Enabled = optUseType1.Checked
+    End Sub
 End Class
