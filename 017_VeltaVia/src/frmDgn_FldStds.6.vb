@@ -254,7 +254,7 @@ Partial Friend Class frmDgn_FldStds
         Dim obj As ESStdList
         Dim vCaption As String
         Dim vKey As String
-        Dim objFld As ESCGlobal.CESType_ListFld
+        Dim objFld As CESType_ListFld
         Dim rc As Integer
         Dim sfldid As Integer = 0
         Dim iRowfld As Integer
@@ -353,7 +353,7 @@ Partial Friend Class frmDgn_FldStds
 
     Private Function GetList(ByVal stdId As Integer) As ESStdList
         Dim objTmp As ESStdList
-        Dim objDao As New CESDataAccess.ESStdListRepo()
+        Dim objDao As New ESStdListRepo()
 
         ' Lists are cached in m_hLists by id text, so each one is loaded once per form. A missing
         ' list raises the repository's error number and message.

@@ -29,11 +29,11 @@ Partial Friend Class frmDgn_Table_1
         If columnIndex = 3 Then ' 对应简表项
             If Not m_oDbt Is Nothing Then
                 With m_oDbt.Fields(itemData)
-                    grd.set_Text(rowIndex, 2, .Name)
-                    grd.set_Text(rowIndex, 11, .Comment)
-                    grd.set_Text(rowIndex, 4, .DataType)
-                    grd.set_Text(rowIndex, 5, .InnerType)
-                    grd.set_Text(rowIndex, 9, .BaseType)
+                    grd.Text(rowIndex, 2) = .Name
+                    grd.Text(rowIndex, 11) = .Comment
+                    grd.Text(rowIndex, 4) = .DataType
+                    grd.Text(rowIndex, 5) = .InnerType
+                    grd.Text(rowIndex, 9) = .BaseType
                 End With
             End If
             ' This must run after the database field is copied, because when the chosen data
@@ -62,11 +62,11 @@ ErrHandler:
         If sId <> "" Then   ' 只处理有选的情况，清空就算了
             oD = m_oDDs.Item(sId)
             If oD Is Nothing Then ' 未选过。则取默认值
-                grd.set_Text(r, 9, 0)
-                grd.set_Text(r, 5, "")
+                grd.Text(r, 9) = 0
+                grd.Text(r, 5) = ""
             Else
-                grd.set_Text(r, 9, oD.BaseType)
-                grd.set_Text(r, 5, oD.InnerType)
+                grd.Text(r, 9) = oD.BaseType
+                grd.Text(r, 5) = oD.InnerType
             End If
         End If
     End Sub
@@ -156,22 +156,22 @@ ErrHandler:
                 For i = 0 To aRow - 1
                     d = m_oXlt.Fields.Item(i)
 
-                    grd.set_Text(i, 1, d.DataRng)
-                    grd.set_Text(i, 2, d.Name)
-                    grd.set_Text(i, 3, d.Name)
-                    grd.set_Text(i, 4, d.DataType)
-                    grd.set_Text(i, 6, d.NotNull)
+                    grd.Text(i, 1) = d.DataRng
+                    grd.Text(i, 2) = d.Name
+                    grd.Text(i, 3) = d.Name
+                    grd.Text(i, 4) = d.DataType
+                    grd.Text(i, 6) = d.NotNull
 
                     ' A standard is shown only when a field has exactly one; with zero or several,
                     ' column 8 stays empty.
                     If d.FldStdList.Count = 1 Then ' 调整为单值
-                        grd.set_Text(i, 8, d.FldStdList.Item(0).StdId) ' 标准附录ID
+                        grd.Text(i, 8) = d.FldStdList.Item(0).StdId ' 标准附录ID
                     End If
-                    grd.set_Text(i, 10, d.Id)
-                    grd.set_Text(i, 12, d.HeadMark)
+                    grd.Text(i, 10) = d.Id
+                    grd.Text(i, 12) = d.HeadMark
 
-                    grd.set_Text(i, 5, d.InnerType)
-                    grd.set_Text(i, 9, d.BaseType)
+                    grd.Text(i, 5) = d.InnerType
+                    grd.Text(i, 9) = d.BaseType
 
                     d = Nothing
                     ' Saved fields are locked, and m_iOldFldsCount counts them so the dialog can
@@ -187,7 +187,7 @@ ErrHandler:
         For i = 0 To grd.RowCount - 1 ' 全部可选择
             ' Only editable, unsaved rows are pre-checked for a bulk data-type assignment.
             If grd.Rows(i).ReadOnly Then Continue For
-            grd.set_Checked(i, True)
+            grd.Checked(i) = True
             cmdSetDataType.Enabled = True
         Next
 
@@ -364,14 +364,14 @@ ErrHandler:
 
             ' Column 10 holds the saved field Id. An empty value marks a row that has not been
             ' saved yet.
-            If Len(grd.get_Text(c, 10)) = 0 Then ' 新增
+            If Len(grd.Text(c, 10)) = 0 Then ' 新增
                 b = True
                 '-------
                 d = New ESRtField
                 With d
                     .RtId = m_sRtId
                     .No = c
-                    .DataRng = grd.get_Text(c, 1) ' DataRng增加在上面
+                    .DataRng = grd.Text(c, 1) ' DataRng增加在上面
 
                     .SheetId = m_iSheetId
                     If Not XlFunc.RngBound(.DataRng, r1, c1, r2, c2, sMsg) Then
@@ -382,8 +382,8 @@ ErrHandler:
                     .Rt = r2
                     .Ct = c2
 
-                    .Name = grd.get_Text(c, 2)
-                    .DataType = grd.get_Text(c, 4)
+                    .Name = grd.Text(c, 2)
+                    .DataType = grd.Text(c, 4)
                     If Not .DataType = "" Then
                         .IsIdentity = m_oDDs.Item(.DataType).IsIdentity
                         .L = m_oDDs.Item(.DataType).DataLen
@@ -394,7 +394,7 @@ ErrHandler:
 
                     ' An empty column 8 maps to 0, which matches the placeholder item from
                     ' GetList2 and means no fill standard.
-                    standardid = IIf(Not grd.get_Text(c, 8) = "", grd.get_Text(c, 8), 0)
+                    standardid = IIf(Not grd.Text(c, 8) = "", grd.Text(c, 8), 0)
                     If Not (standardid = 0) Then
                         oStdBase = m_oStds.ItemById(standardid)
                         If Not oStdBase Is Nothing Then
@@ -416,22 +416,22 @@ ErrHandler:
                     End If
 
                     '处理视图字段+遍历数据域，找到数据域的字段。
-                    .IsVirtual = IIf(grd.get_Text(c, 7) = "虚构", True, False)
+                    .IsVirtual = IIf(grd.Text(c, 7) = "虚构", True, False)
                     '将显示类型赋值给outerdatatype
-                    .BaseType = grd.get_Text(c, 9)
-                    .InnerType = grd.get_Text(c, 5)
+                    .BaseType = grd.Text(c, 9)
+                    .InnerType = grd.Text(c, 5)
 
                     If optMap.Checked Then
                         ' Column 3 holds the key of the chosen database field, and its Id links
                         ' the new field to it.
-                        .BaseFldId = m_oDbt.Fields.Item(grd.get_Text(c, 3)).Id
+                        .BaseFldId = m_oDbt.Fields.Item(grd.Text(c, 3)).Id
                     Else
                         ' Example: a field named Qty gets RealName "RealField_Qty_".
                         .RealName = "RealField_" & .Name & "_"
                     End If
 
-                    If Not grd.get_Text(c, 12) = "" Then
-                        .HeadMark = grd.get_Text(c, 12)
+                    If Not grd.Text(c, 12) = "" Then
+                        .HeadMark = grd.Text(c, 12)
                     End If
 
                     .DtName = t.Name '这个很关键
@@ -443,7 +443,7 @@ ErrHandler:
             Else ' 旧数据，已有的不动（通过循环改编号，也要去赋值
                 ' Saved rows keep their stored values; only their No is renumbered to the current
                 ' grid row order.
-                t.Fields.ItemById(grd.get_Text(c, 10)).No = c
+                t.Fields.ItemById(grd.Text(c, 10)).No = c
             End If
 
         Next
@@ -519,8 +519,8 @@ ErrHandler:
         For c = 0 To n - 1
 
             '------------
-            s = ClearObjName(grd.get_Text(c, 2))
-            grd.set_Text(c, 2, s)
+            s = ClearObjName(grd.Text(c, 2))
+            grd.Text(c, 2) = s
 
             If s = "" Then
                 grd.SelectedRow(c)
@@ -540,14 +540,14 @@ ErrHandler:
             End If
 
             If bId Then
-                If grd.get_Text(c, 4) = "" Then
+                If grd.Text(c, 4) = "" Then
                     grd.SelectedRow(c)
                     grd.Focus()
                     EchoMsg(ErrMsg(35723, s))
                     GoTo EndHere
                 End If
 
-                d = m_oDDs.Item(grd.get_Text(c, 4)) ' 通用的数据域类型
+                d = m_oDDs.Item(grd.Text(c, 4)) ' 通用的数据域类型
 
                 If d Is Nothing Then
                     ' Unknown data domains do not block the save. They are collected and reported
@@ -557,7 +557,7 @@ ErrHandler:
 
                 If Not d Is Nothing Then
                     If d.IsIdentity Then
-                        If grd.get_Text(c, 10) = "" Then
+                        If grd.Text(c, 10) = "" Then
                             ' n1 keeps the name of the last new identity field. The user must
                             ' confirm it before the input is accepted, and answering No cancels.
                             n1 = s
@@ -575,8 +575,8 @@ ErrHandler:
             End If
 
             ' In map mode each new row must name a source field in column 3.
-            If optMap.Checked And grd.get_Text(c, 10) = "" Then
-                If grd.get_Text(c, 3) = "" Then
+            If optMap.Checked And grd.Text(c, 10) = "" Then
+                If grd.Text(c, 3) = "" Then
                     grd.SelectedRow(c)
                     grd.Focus()
                     EchoMsg(ErrMsg(35733, s)) ' 必须选一个字段来源
@@ -607,7 +607,7 @@ EndHere:
             If r >= 0 Then
                 ' Only unsaved rows (no Id in column 10) can be deleted. An empty grid or a
                 ' negative row gives False.
-                CanDelete = Len(grd.get_Text(r, 10)) = 0
+                CanDelete = Len(grd.Text(r, 10)) = 0
             End If
         End If
 

@@ -230,68 +230,68 @@ Partial Friend Class frmDgn_Tables
         ' Each toolbar string lists items separated by "~", each written as
         ' key,caption|icon,tooltip.
         m_arrToolbar(0) = TB_CREATERSTER & "," & ResourceControl.LoadResString(SID_NAME_CREATERSTER) & "|" & _
-                                RES_CREATERSTER & "," & Tooltip.LoadResString(SID_TOOLTIP_CREATERSTER) & "~" & _
+                                RES_CREATERSTER & "," & ResourceControl.LoadResString(SID_TOOLTIP_CREATERSTER) & "~" & _
                             TB_RECREATERSTER & "," & ResourceControl.LoadResString(SID_NAME_RECREATERSTER) & "|" & _
-                                RES_RECREATERSTER & "," & Tooltip.LoadResString(SID_TOOLTIP_RECREATERSTER) & "~" & _
+                                RES_RECREATERSTER & "," & ResourceControl.LoadResString(SID_TOOLTIP_RECREATERSTER) & "~" & _
                             CMD_ADD_TBL & "," & ResourceControl.LoadResString(SID_NAME_ADDTABLE) & "|" & _
-                                RES_ADDTABLE & "," & Tooltip.LoadResString(SID_TOOLTIP_ADDTABLE) & "~" & _
+                                RES_ADDTABLE & "," & ResourceControl.LoadResString(SID_TOOLTIP_ADDTABLE) & "~" & _
                             TB_LOADTABLE & "," & ResourceControl.LoadResString(SID_NAME_ADDTABLEBYTEMPLATE) & "|" & _
-                                RES_ADDRSTER & "," & Tooltip.LoadResString(SID_TOOLTIP_ADDTABLEBYTEMPLATE) & "~" & _
+                                RES_ADDRSTER & "," & ResourceControl.LoadResString(SID_TOOLTIP_ADDTABLEBYTEMPLATE) & "~" & _
                             TB_DELTABLE & "," & ResourceControl.LoadResString(SID_NAME_DELTABLE) & "|" & _
-                                RES_DELTABLE & "," & Tooltip.LoadResString(SID_TOOLTIP_DELTABLE) & "~" & _
+                                RES_DELTABLE & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELTABLE) & "~" & _
                             TB_SAVE_STRC & "," & ResourceControl.LoadResString(SID_NAME_SAVESTRC) & "|" & _
-                                RES_SAVE & "," & Tooltip.LoadResString(SID_TOOLTIP_SAVESTRC) & "~" & _
+                                RES_SAVE & "," & ResourceControl.LoadResString(SID_TOOLTIP_SAVESTRC) & "~" & _
                             TB_DELSTRUCTURE & "," & ResourceControl.LoadResString(SID_NAME_DELSTRC) & "|" & _
-                                RES_DELSTRC & "," & Tooltip.LoadResString(SID_TOOLTIP_DELSTRC) & "~" & _
+                                RES_DELSTRC & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELSTRC) & "~" & _
                             CMD_UP & "," & ResourceControl.LoadResString(SID_NAME_UP) & "|" & _
-                                RES_UP & "," & Tooltip.LoadResString(SID_TOOLTIP_UP) & "~" & _
+                                RES_UP & "," & ResourceControl.LoadResString(SID_TOOLTIP_UP) & "~" & _
                             CMD_DOWN & "," & ResourceControl.LoadResString(SID_NAME_DOWN) & "|" & _
-                                RES_DOWN & "," & Tooltip.LoadResString(SID_TOOLTIP_DOWN)
+                                RES_DOWN & "," & ResourceControl.LoadResString(SID_TOOLTIP_DOWN)
 
         ' The add-field and delete-field entries carry a third "|Mul" part.
         m_arrToolbar(1) = TB_ADDFIELD & "," & ResourceControl.LoadResString(SID_NAME_ADDFIELD) & "|" & _
-                                RES_ADDFIELD & "," & Tooltip.LoadResString(SID_TOOLTIP_ADDFIELD) & "|" & _
+                                RES_ADDFIELD & "," & ResourceControl.LoadResString(SID_TOOLTIP_ADDFIELD) & "|" & _
                                  "Mul" & "~" & _
                             CMD_ADDFRMFLD & "," & ResourceControl.LoadResString(SID_NAME_ADDFIELD_CAL) & "|" & _
-                                RES_ADDFIELD_CAL & "," & Tooltip.LoadResString(SID_TOOLTIP_ADDFIELD_CAL) & "~" & _
+                                RES_ADDFIELD_CAL & "," & ResourceControl.LoadResString(SID_TOOLTIP_ADDFIELD_CAL) & "~" & _
                             CMD_DELFLD & "," & ResourceControl.LoadResString(SID_NAME_DELFIELD) & "|" & _
-                                RES_DELFIELD & "," & Tooltip.LoadResString(SID_TOOLTIP_DELFIELD) & "|" & _
+                                RES_DELFIELD & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELFIELD) & "|" & _
                                  "Mul" & "~" & _
                             TB_DELFIELD & "," & ResourceControl.LoadResString(SID_NAME_DELFIELD) & "|" & _
-                                RES_DELFIELD & "," & Tooltip.LoadResString(SID_TOOLTIP_DELFIELD) & "~" & _
+                                RES_DELFIELD & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELFIELD) & "~" & _
                             CMD_DELALLFLDS & "," & ResourceControl.LoadResString(SID_NAME_DELALLFLDS) & "|" & _
-                                RES_DELFIELDS & "," & Tooltip.LoadResString(SID_TOOLTIP_DELALLFLDS) & "~" & _
+                                RES_DELFIELDS & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELALLFLDS) & "~" & _
                             TB_DELALLFIELDS & "," & ResourceControl.LoadResString(SID_NAME_DELALLFLDS) & "|" & _
-                                RES_DELFIELDS & "," & Tooltip.LoadResString(SID_TOOLTIP_DELALLFLDS) & "~" & _
+                                RES_DELFIELDS & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELALLFLDS) & "~" & _
                         CMD_UP & "," & ResourceControl.LoadResString(SID_NAME_UP) & "|" & _
-                                RES_UP & "," & Tooltip.LoadResString(SID_TOOLTIP_UP) & "~" & _
+                                RES_UP & "," & ResourceControl.LoadResString(SID_TOOLTIP_UP) & "~" & _
                             CMD_DOWN & "," & ResourceControl.LoadResString(SID_NAME_DOWN) & "|" & _
-                                RES_DOWN & "," & Tooltip.LoadResString(SID_TOOLTIP_DOWN)
+                                RES_DOWN & "," & ResourceControl.LoadResString(SID_TOOLTIP_DOWN)
 
         m_arrToolbar(2) = CMD_ADD_TBL & "," & ResourceControl.LoadResString(SID_NAME_ADDTABLE) & "|" & _
-                                RES_ADDTABLE & "," & Tooltip.LoadResString(SID_TOOLTIP_ADDTABLE) & "~" & _
+                                RES_ADDTABLE & "," & ResourceControl.LoadResString(SID_TOOLTIP_ADDTABLE) & "~" & _
                           CMD_RECALL & "," & ResourceControl.LoadResString(SID_NAME_RECALL) & "|" & _
-                                RES_RECALL & "," & Tooltip.LoadResString(SID_TOOLTIP_RECALL) & "~" & _
+                                RES_RECALL & "," & ResourceControl.LoadResString(SID_TOOLTIP_RECALL) & "~" & _
                         CMD_DEFINE & "," & ResourceControl.LoadResString(SID_NAME_CREATE) & "|" & _
-                                RES_CREATE & "," & Tooltip.LoadResString(SID_TOOLTIP_CREATE)
+                                RES_CREATE & "," & ResourceControl.LoadResString(SID_TOOLTIP_CREATE)
 
         m_arrToolbar(3) = CMD_SELECTFLD & "," & ResourceControl.LoadResString(SID_NAME_SELECTFLD) & "|" & _
-                                RES_SELECTFLD & "," & Tooltip.LoadResString(SID_TOOLTIP_SELECTFLD) & "~" & _
+                                RES_SELECTFLD & "," & ResourceControl.LoadResString(SID_TOOLTIP_SELECTFLD) & "~" & _
                             CMD_ADDFLD & "," & ResourceControl.LoadResString(SID_NAME_ADDGRPFLD) & "|" & _
-                                RES_GRPFLDADD & "," & Tooltip.LoadResString(SID_TOOLTIP_ADDGRPFLD) & "~" & _
+                                RES_GRPFLDADD & "," & ResourceControl.LoadResString(SID_TOOLTIP_ADDGRPFLD) & "~" & _
                             CMD_DELGSTARTFLD & "," & ResourceControl.LoadResString(SID_NAME_DELGSTARTFLD) & "|" & _
-                                RES_GRPFLDDEL & "," & Tooltip.LoadResString(SID_TOOLTIP_DELGSTARTFLD) & "~" & _
+                                RES_GRPFLDDEL & "," & ResourceControl.LoadResString(SID_TOOLTIP_DELGSTARTFLD) & "~" & _
                             CMD_UP & "," & ResourceControl.LoadResString(SID_NAME_UP) & "|" & _
-                                RES_UP & "," & Tooltip.LoadResString(SID_TOOLTIP_UP) & "~" & _
+                                RES_UP & "," & ResourceControl.LoadResString(SID_TOOLTIP_UP) & "~" & _
                             CMD_DOWN & "," & ResourceControl.LoadResString(SID_NAME_DOWN) & "|" & _
-                                RES_DOWN & "," & Tooltip.LoadResString(SID_TOOLTIP_DOWN)
+                                RES_DOWN & "," & ResourceControl.LoadResString(SID_TOOLTIP_DOWN)
 
         m_arrToolbar(4) = CMD_SELECTFLD & "," & ResourceControl.LoadResString(SID_NAME_SELECTFLD) & "|" & _
-                                RES_SELECTFLD & "," & Tooltip.LoadResString(SID_TOOLTIP_SELECTFLD) & "~" & _
+                                RES_SELECTFLD & "," & ResourceControl.LoadResString(SID_TOOLTIP_SELECTFLD) & "~" & _
                             CMD_UP & "," & ResourceControl.LoadResString(SID_NAME_UP) & "|" & _
-                                RES_UP & "," & Tooltip.LoadResString(SID_TOOLTIP_UP) & "~" & _
+                                RES_UP & "," & ResourceControl.LoadResString(SID_TOOLTIP_UP) & "~" & _
                             CMD_DOWN & "," & ResourceControl.LoadResString(SID_NAME_DOWN) & "|" & _
-                                RES_DOWN & "," & Tooltip.LoadResString(SID_TOOLTIP_DOWN)
+                                RES_DOWN & "," & ResourceControl.LoadResString(SID_TOOLTIP_DOWN)
 
         ' Slot 5 has no toolbar items.
         m_arrToolbar(5) = ""

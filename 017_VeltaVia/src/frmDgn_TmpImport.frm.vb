@@ -251,7 +251,7 @@ L1:
 		'图档组验证
 		If m_bWordTmp Then
 			Dim sWordTmp As String = ""
-			Dim mobjTmp As New ESBO.ESTmpWordRepo
+			Dim mobjTmp As New ESTmpWordRepo
 			Dim bNoExists As Boolean
 			Dim bNoExistsNo As Boolean
 			Call mobjTmp.Connect(g_newConnState, "", "")
@@ -303,7 +303,7 @@ L0:
 		' LockByUser, otherwise GetNamedItem returns Nothing and the error ends the import in the
 		' caller's handler.
 		oRootNodeList = m_oRoot.SelectNodes("ESRtTable")
-		Dim oUserRepo As New ESBO.ESUserRepo
+		Dim oUserRepo As New ESUserRepo
 		Dim sUserIds As String = ""
 		Call oUserRepo.Connect(g_newConnState, "", "")
 		Dim sNodeUserId As String
@@ -380,7 +380,7 @@ L0:
 		Next 
 
 		'修正视图数据
-		Dim oViewRepo As New ESBO.ESDBViewRepo
+		Dim oViewRepo As New ESDBViewRepo
 		Dim oDBView As ESDBView
 		Dim oTmpNode2 As System.Xml.XmlElement
 		Call oViewRepo.Connect(g_newConnState, "", "")
@@ -455,7 +455,7 @@ L0:
 	Private Sub ImportWordParamStd(ByVal oNode As System.Xml.XmlElement)
 		Dim oTmpId As String = oNode.GetAttribute("TmpId")
 		Dim oRtName As String = oNode.GetAttribute("Name")
-		Dim oRtRepo As New ESBO.ESTmpWordRepo
+		Dim oRtRepo As New ESTmpWordRepo
 		Dim oRt As ESTmpWord
 		Call oRtRepo.Connect(g_newConnState, "", "")
 		oRt = oRtRepo.GetOne(oTmpId, CESEnum_KeyName.Id, False, "", False)
@@ -471,7 +471,7 @@ L0:
 		Dim oRtName As String = oNode.GetAttribute("Name")
 		Dim oType As New CESType_FilterTable
 		oType.rtId = oTmpId
-		Dim oRtRepo As New ESBO.ESDBTableWordRepo
+		Dim oRtRepo As New ESDBTableWordRepo
 		Dim oRts As ESDBTablesWord
 		Call oRtRepo.Connect(g_newConnState, "", "")
 		oRts = oRtRepo.GetAll(oType, True, False, False)
@@ -583,8 +583,8 @@ L0:
 		On Error GoTo L2
 		Dim iTmp As Integer
 		Dim oTmpNode1 As System.Xml.XmlElement
-		Dim oRtTables As New ESBO.ESRtTables
-		Dim oRtRepo As New ESBO.ESRtTableRepo
+		Dim oRtTables As New ESRtTables
+		Dim oRtRepo As New ESRtTableRepo
 		Dim oRtTable As ESRtTable
 		Dim oTmpNode As System.Xml.XmlElement
 		Dim sTmpId As String
@@ -681,7 +681,7 @@ L2:
 		sTmpId = tmpNode.GetAttribute("TmpId")
 		sTmpNO = tmpNode.GetAttribute("NO")
 		
-		Dim oWfRepo As New ESBO.cWorkflowRepo
+		Dim oWfRepo As New cWorkflowRepo
 		Call oWfRepo.Connect(g_newConnState, "", "")
 		If Not oWfRepo.FromSXml(oNode1.OuterXml, sTmpId, False) Then
 			Call Err.Raise(oWfRepo.ErrNumber, , oWfRepo.ErrDescription)
@@ -707,7 +707,7 @@ L1:
 		Dim oTmpNode As System.Xml.XmlElement
 
 		Try
-			Dim oRtRepo As ESBO.ESRtTableRepo
+			Dim oRtRepo As ESRtTableRepo
 			Dim oRtTables As ESRtTables
 			Dim sMainNo As String
 
@@ -721,7 +721,7 @@ L1:
 				m_sErrText = m_sErrText & ResourceControl.LoadResString(52969, "") & ResourceControl.LoadResString(52970, "") & vbCr
 				Throw New Exception(m_sErrText)
 			End If
-			oRtRepo = New ESBO.ESRtTableRepo
+			oRtRepo = New ESRtTableRepo
 			Call oRtRepo.Connect(g_newConnState, "", "")
 			oRtTables = oRtRepo.GetAll(sMainNo, True, False, False)
 			If oRtTables Is Nothing Then Throw New Exception(oRtRepo.ErrDescription)
@@ -763,12 +763,12 @@ L1:
 		Dim sFileName As String
 		Dim oTmpRepo As cTmpRepo
 		Dim oTmp As New cTmp
-		Dim oRtTableRepo As ESBO.ESRtTableRepo
+		Dim oRtTableRepo As ESRtTableRepo
 		Dim oRtTable As ESRtTable
-		Dim oRtTables As ESBO.ESRtTables
+		Dim oRtTables As ESRtTables
 		oTmpRepo = New cTmpRepo
-		oRtTables = New ESBO.ESRtTables
-		oRtTableRepo = New ESBO.ESRtTableRepo
+		oRtTables = New ESRtTables
+		oRtTableRepo = New ESRtTableRepo
 		On Error GoTo L1
 		oTmpNode1 = node.SelectSingleNode("ESRtTable")
 		' The template definition is read from "<Name>.xml" next to the export file. If that file
@@ -834,13 +834,13 @@ L1:
 				If oTmpNode1 IsNot Nothing AndAlso oTmpNode1.HasChildNodes Then
 					Dim Tab_Idx As Integer
 					Call AddImportResult(ResourceControl.LoadResString(28755, ResourceControl.LoadResString(28756)))
-					Dim oDomainRepo As ESBO.ESDataDomainRepo
+					Dim oDomainRepo As ESDataDomainRepo
 					Dim oDomain As ESDataDomain
 					Dim oDomains As ESDataDomains
 					Dim oDomainNode As System.Xml.XmlElement
 					
 					oDomains = SimpleQry.GetDataDomains()
-					oDomainRepo = New ESBO.ESDataDomainRepo
+					oDomainRepo = New ESDataDomainRepo
 					Call oDomainRepo.Connect(g_newConnState, "", "")
 					
 					For	Each oTmpNode2 In oTmpNode1.ChildNodes
@@ -938,14 +938,14 @@ L1:
 		Dim oTmpNode1 As System.Xml.XmlElement
 		Dim oTmpNode2 As System.Xml.XmlElement
 		Dim sFileName As String
-		Dim oTmpRepo As ESBO.ESTmpWordRepo
-		Dim oTmp As New ESBO.ESTmpWord
-		Dim oRtTableRepo As ESBO.ESRtTableRepo
-		Dim oRtTable As ESBO.ESRtTable
-		Dim oRtTables As ESBO.ESRtTables
-		oTmpRepo = New ESBO.ESTmpWordRepo
-		oRtTables = New ESBO.ESRtTables
-		oRtTableRepo = New ESBO.ESRtTableRepo
+		Dim oTmpRepo As ESTmpWordRepo
+		Dim oTmp As New ESTmpWord
+		Dim oRtTableRepo As ESRtTableRepo
+		Dim oRtTable As ESRtTable
+		Dim oRtTables As ESRtTables
+		oTmpRepo = New ESTmpWordRepo
+		oRtTables = New ESRtTables
+		oRtTableRepo = New ESRtTableRepo
 		On Error GoTo L1
 		oTmpNode1 = node.SelectSingleNode("ESRtTable")
 		sFileName = m_sFolder & ModPubFunc.ReplaceFileName(oTmpNode1.GetAttribute("Name")) & ".xml"
@@ -961,7 +961,7 @@ L1:
 		If oTmp Is Nothing Then
 			m_bNewMainTmp = True '标记是否新增了主图档
 			m_bNewTmp = True '标记已经新增了图档，这样导入后才会更新缓存
-			oTmp = New ESBO.ESTmpWord
+			oTmp = New ESTmpWord
 		End If
 		Dim sDesc As String = ""
 		Call oTmpRepo.isUnique(oTmpNode1.GetAttribute("NO"), oTmpNode1.GetAttribute("Name"), bUniqueName, bUnique, oTmp.RtId)
@@ -1008,7 +1008,7 @@ L1:
 					Tab_Idx = Tab_Idx + 1
 					oRtTable = oRtTables.Item(oTmpNode2.GetAttribute("Name"))
 					If oRtTable Is Nothing Then
-						oRtTable = New ESBO.ESRtTable
+						oRtTable = New ESRtTable
 					Else
 						'如果存在，删除以下代码 以下代码注销掉,可以使得字段hasLookup 更新（在从表需要修改字段类型时使用）
 						Call oRtTables.Remove(oRtTable.Name)

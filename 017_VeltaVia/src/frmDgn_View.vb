@@ -30,8 +30,8 @@ Friend Class frmDgn_View
         m_iClassId = classId
         ' A class id of 0 means no class, and the class box stays empty.
         If (m_iClassId <> 0) Then
-            Dim oClassRepo As New ESCore.ESViewClassRepo
-            Dim oClass As New ESCore.ESViewClassItem
+            Dim oClassRepo As New ESViewClassRepo
+            Dim oClass As New ESViewClassItem
 
             oClassRepo.Connect(g_newConnState)
 

@@ -318,12 +318,12 @@ ErrHandle:
     ''' skipped, so a node reached both directly and as a parent is added once.
     ''' </summary>
     Private Sub BuildTreeNode(ByRef oTreeNode As PubSelectFunc.CESType_TreeNode)
-        Dim oTmpNode As ESCore.PubSelectFunc.CESType_TreeNode
+        Dim oTmpNode As PubSelectFunc.CESType_TreeNode
         Dim bFind As Boolean
         Dim j As Integer
 
 
-        oTmpNode = New ESCore.PubSelectFunc.CESType_TreeNode
+        oTmpNode = New PubSelectFunc.CESType_TreeNode
         bFind = False
         Dim oColor As System.Drawing.Color
         If oTreeNode.Fkey = "" Then
