@@ -47,3 +47,23 @@ Friend Module SelectDeptConst
     Friend Const SELECT_LIST_SPLIT_CHAR As String = ","
     Friend ReadOnly NOD_IDENTIFIER_0 As String = Chr(2)
 End Module
+
+''' <summary>
+''' The application chooser's names (frmDm_SelectOpenApp): the attributes of an application in the file utility's list
+''' (CoCESFileUtilsLib's FileOpenas: Items/Item, as DMCode reads it), the keys of the two headings the applications go
+''' under, and the image keys of their icons.
+''' </summary>
+Friend NotInheritable Class Sy_App
+    Public Const Title As String = "sAppName"
+    Public Const BODY As String = "sAppName"
+    Public Const TYPE As String = "iAppType"
+    Public Const ICON As String = "sAppIcon"
+    Public Const RULED As String = "iAppIsOpen"
+    Public Const SimpleTypeNode As String = "Recommended"
+    Public Const SetECase As String = SimpleTypeNode
+    Public Const SimpleTypeNode1 As String = "Other"
+    Public Const UnRuledApp As String = SimpleTypeNode1
+    Public Const iconindex As String = "icon"
+    ''' <summary>Separates an icon's file from its index ("shell32.dll,-3").</summary>
+    Public Const iconlocation As String = ","
+End Class

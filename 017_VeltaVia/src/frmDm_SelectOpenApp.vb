@@ -37,7 +37,7 @@ Public Class frmDm_SelectOpenApp
                 ' The Tag is the child position assigned in ShowAppInfo. It stays valid only while
                 ' both loops walk FirstChild.ChildNodes in the same order.
                 Dim i As Integer = CInt(tvw.SelectedNode.Tag)
-                Dim oNode As XmlElement = CType(m_oRoot.FirstChild.ChildNodes.Item(i), XmlElement)
+                Dim oNode As XmlElement = CType(m_oRoot.ChildNodes.Item(i), XmlElement)
                 docType = CType(CInt(oNode.GetAttribute(Sy_App.TYPE)), CESEnum_CaxDocType)
                 command = oNode.GetAttribute(Sy_App.BODY)
 
@@ -85,11 +85,11 @@ Public Class frmDm_SelectOpenApp
         ' The recommended header is always added. Its key is the parent key that application nodes
         ' fall back to.
         Call tvw.AddNode(Sy_App.SimpleTypeNode, ResourceControl.LoadResString("38470", "推荐的程序"), "", Sy_App.SetECase, "", False, False, False, o_Color).Expand()
-        Dim o_ruledAppNodeList As XmlNodeList = m_oRoot.SelectNodes(Sy_App.Ruled & CStr(0) & "']")
+        Dim o_ruledAppNodeList As XmlNodeList = m_oRoot.SelectNodes("Item[@" & Sy_App.RULED & "='" & CStr(0) & "']")
         Dim bHasRuledNode As Boolean = (o_ruledAppNodeList.Count > 0)
         ' The "other programs" header is created only when the query matches some children but not
         ' all of them.
-        If bHasRuledNode AndAlso o_ruledAppNodeList.Count < m_oRoot.FirstChild.ChildNodes.Count Then
+        If bHasRuledNode AndAlso o_ruledAppNodeList.Count < m_oRoot.ChildNodes.Count Then
             Call tvw.AddNode(Sy_App.SimpleTypeNode1, ResourceControl.LoadResString("38471", "其他程序"), "", Sy_App.UnRuledApp, "", False, False, False, o_Color).Expand()
 
         End If
@@ -99,7 +99,7 @@ Public Class frmDm_SelectOpenApp
         nodeKey = ""
         iconKey2 = ""
         iconStr = ""
-        For Each elem In m_oRoot.FirstChild.ChildNodes
+        For Each elem In m_oRoot.ChildNodes
             iconKey2 = Sy_App.iconindex
             iconStr = elem.GetAttribute(Sy_App.ICON)
             If Not String.IsNullOrEmpty(iconStr) Then

@@ -623,4 +623,25 @@ Partial Public Class MyTree
 
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' The selected node, also after the tree's window is gone: Mono's tree forgets its selection when a closed dialog
+    ''' destroys its window, and the dialogs read the choice after they close, as on Windows.
+    ''' </summary>
+    Public Shadows Property SelectedNode As TreeNode
+        Get
+            If Not IsHandleCreated AndAlso MyBase.SelectedNode Is Nothing Then Return m_oSelectedBeforeDestroy
+            Return MyBase.SelectedNode
+        End Get
+        Set(ByVal value As TreeNode)
+            m_oSelectedBeforeDestroy = Nothing
+            MyBase.SelectedNode = value
+        End Set
+    End Property
+    Private m_oSelectedBeforeDestroy As TreeNode
+
+    Protected Overrides Sub OnHandleDestroyed(ByVal e As EventArgs)
+        m_oSelectedBeforeDestroy = MyBase.SelectedNode
+        MyBase.OnHandleDestroyed(e)
+    End Sub
 End Class

@@ -72,4 +72,31 @@ Public Class DocumentDialogTests
         Assert.True(after.DownLoad(copy.Replace("/", "\"), False, True), after.ErrDescription)
         Assert.Equal("second", IO.File.ReadAllText(IO.Path.Combine(copy, "spec.txt")))
     End Sub
+
+    ''' <summary>Choosing the program to open a document with (frmDm_SelectOpenApp, on the file utility's list as DMCode
+    ''' hands it on): the programs under the recommended and the other heading; the one picked gives its kind and command.</summary>
+    <Fact>
+    Public Sub ChosenProgramGivesItsKindAndCommand()
+        Dim apps As String = "<Items><Item sAppName=""/opt/draw"" iAppType=""3"" iAppIsOpen=""1""/>" &
+                             "<Item sAppName=""/opt/edit"" iAppType=""0"" iAppIsOpen=""0""/></Items>"
+        Dim dlg As New frmDm_SelectOpenApp()
+        Dim headings As New List(Of String)
+        Dim t As New Timer() With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               If Not dlg.Visible Then Return
+                               t.Stop()
+                               headings.Add(dlg.tvw.GetNode("Other0").Parent.Name)
+                               headings.Add(dlg.tvw.GetNode("Other1").Parent.Name)
+                               dlg.tvw.SelectedNode = dlg.tvw.GetNode("Other0")
+                               CType(dlg.Controls.Find("btnOk", True).Single(), Button).PerformClick()
+                           End Sub
+        t.Start()
+        Dim watch As New DialogWatch()
+        Dim docType As CESEnum_CaxDocType = CESEnum_CaxDocType.kCaxTypeUnknown, command As String = ""
+        Assert.True(dlg.ShowAndReturn("plan.dwg", apps, docType, command))
+        Assert.Empty(watch.Seen)
+        Assert.Equal({"Recommended", "Other"}, headings)
+        Assert.Equal(3, CInt(docType))
+        Assert.Equal("/opt/draw", command)
+    End Sub
 End Class
