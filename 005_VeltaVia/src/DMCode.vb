@@ -37,7 +37,7 @@ End Class
 ''' result rather than thrown.
 ''' </summary>
 Public Class DmController
-    Private m_oErr As New CesError
+    Private m_oErr As New ESDm.CesError
     Private m_oDmSetting As DmSetting
 
     Sub New(ByVal dmSetting As DmSetting)

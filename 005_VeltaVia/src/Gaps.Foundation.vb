@@ -225,3 +225,13 @@ Friend Module DisplayColConst
     Friend Const DEFAULT_COLS_BOOK As String = "DEFAULT_COLS_BOOK"
     Friend Const DEFAULT_COLS_READER As String = "DEFAULT_COLS_READER"
 End Module
+
+''' <summary>The document tree's node kinds under DMCode's names (DMKey.NodeIcon): a folder, the documents' root, a
+''' document repository, its unmanaged files and the found documents.</summary>
+Friend Enum NodeType
+    kFolderType = DMTvType.FolderRW
+    kDmBaseType = DMTvType.Docs
+    kDmType = DMTvType.Doc
+    kDmFileType = DMTvType.DocWithNoManage
+    kDmDocType = DMTvType.FindDocs
+End Enum

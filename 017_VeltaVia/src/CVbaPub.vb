@@ -345,7 +345,7 @@ Imports ESEventProvider
                         e3 = m_oDba.ExecQuery(sql, c, Nothing)
                         Using e3
                             If Not (e3.eof) AndAlso e3.rowCount > 0 Then
-                                For n = 1 To e3.rowCount
+                                For n As Integer = 1 To e3.rowCount
                                     xlfNode = Me.m_oXml.CreateElement(e_F)
                                     fldInfX.AppendChild(xlfNode)
                                     xlfNode.SetAttribute(a_V, e3.fields(0, ""))

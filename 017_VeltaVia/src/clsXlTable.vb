@@ -174,9 +174,10 @@ Public Class XlTable
             Return Fld(index)
         End Get
     End Property
-    Public ReadOnly Property Fields(ByVal index) As XlField
+    ''' <summary>The fields, keyed by their LocalName.</summary>
+    Public ReadOnly Property Fields() As Collection
         Get
-            Return Fld(index)
+            Return m_oCFlds
         End Get
     End Property
     ''' <summary>交叉表</summary>

@@ -199,6 +199,8 @@ public enum CESEnum_CaxDocType : int {
     CaxTypeProe = 2,
     CaxTypeSldWorks = 3,
     kCaxTypeUnknown = CaxTypeUnknown,
+    /// <summary>A file an Office program opens (VeltaVia's document management keeps its name without the extension).</summary>
+    kCaxTypeOffice = 4,
 }
 public enum CESEnum_CaxOpType : int {
     none = 0,
