@@ -235,3 +235,39 @@ Friend Enum NodeType
     kDmFileType = DMTvType.DocWithNoManage
     kDmDocType = DMTvType.FindDocs
 End Enum
+
+''' <summary>The file and folder pickers the facade, the data export and the file pop-up open.</summary>
+Friend Module ModFolder
+    ''' <summary>A file to open (isOpen) or to save as, starting in initDir; "" when cancelled.</summary>
+    Friend Function SelectFileDlg(filter As String, isOpen As Boolean, initDir As String) As String
+        Return SelectFileDlg(filter, "", isOpen, initDir, DialogResult.OK, False)
+    End Function
+
+    ''' <summary>
+    ''' The picked file (fileName proposed), or with multiSelect the picked files joined by "|"; "" unless the dialog
+    ''' ends with okResult.
+    ''' </summary>
+    Friend Function SelectFileDlg(filter As String, fileName As String, isOpen As Boolean, initDir As String,
+                                  okResult As DialogResult, multiSelect As Boolean) As String
+        Using dlg As FileDialog = If(isOpen, New OpenFileDialog With {.Multiselect = multiSelect}, CType(New SaveFileDialog, FileDialog))
+            dlg.Filter = filter
+            dlg.FileName = fileName
+            If initDir <> "" Then dlg.InitialDirectory = initDir
+            If dlg.ShowDialog() <> okResult Then Return ""
+            Return String.Join("|", dlg.FileNames)
+        End Using
+    End Function
+End Module
+
+''' <summary>The system columns of a data list (cGetData's aliases of the case id and the work item id).</summary>
+Friend NotInheritable Class ES_FldId
+    Friend Const CES_RCID As String = "_rcId"
+    Friend Const CES_CWI_ID As String = "_wiId"
+End Class
+
+''' <summary>The named columns of the data grids (the execute-page column a list may hold).</summary>
+Friend NotInheritable Class CESResxCompatibility
+    Friend Enum ESColumn
+        ExecutePageCol
+    End Enum
+End Class

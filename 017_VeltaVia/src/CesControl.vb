@@ -155,4 +155,10 @@ L1:
         Return g_oOperator.CaseSave(False, True, False, tempSave, errmsg, Not tempSave)
     End Function
 
+    ''' <summary>The columns of a data list that are no fields (cGetData's case, work item, row and column ids),
+    ''' one a line: an export leaves them out.</summary>
+    Friend Shared Function GetNfsFieldList() As String
+        Return String.Join(vbCrLf, {ES_FldId.CES_RCID, ES_FldId.CES_CWI_ID, "_rn", "_cn"})
+    End Function
+
 End Class

@@ -175,6 +175,8 @@ public enum CESEnum_BaseType : int {
     // VeltaVia's frmDgn_FldProp.
     text = esBaseTypeString, Finger = esBaseTypeFpTmp,
     xsdDecimal = esBaseTypeNum,
+    // VeltaVia's data export: link fields (exported as their text) and picture fields (kept apart).
+    CES_RLFBase = esBaseTypeLink, CES_BlobBase = esBaseTypePic,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,

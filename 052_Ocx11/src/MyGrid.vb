@@ -656,6 +656,18 @@ Imports System.Xml
     ''对于数据源管理的grid，可基于BindSource表更新数据
     ''<param name="rowIndex">指定行，基0</param>
     ''<param name="columnName">列名</param>
+    ''得到指定行、指定列显示的文字(如链接的标题)，空时为defaultText
+    Public Overloads ReadOnly Property Text(rowIndex As Integer, columnIndex_ As Integer, defaultText As String) As String
+        Get
+            If columnIndex_ <= 0 Or rowIndex < 0 Or rowIndex >= RowCount Then Return defaultText
+            columnIndex_ = ColumnInGridBaseZero(columnIndex_)
+            If columnIndex_ >= ColumnCount Then Return defaultText
+            Dim shown As Object = Rows(rowIndex).Cells(columnIndex_).FormattedValue
+            If shown Is Nothing OrElse CStr(shown) = "" Then Return defaultText
+            Return CStr(shown)
+        End Get
+    End Property
+
     Public Overloads Property Text(rowIndex As Integer, columnName As String) As String
         Get
             If rowIndex < 0 Or Trim(columnName) = "" Then Return MyBase.Text
