@@ -376,6 +376,9 @@ namespace CLDBCommon
         localTab = stdList,
         lookup = stdQry,
         t_Sign = stdSignature,
+        // VeltaVia's facade: every type (no type filter), and the kinds of pop-up a field's standard opens.
+        AllStdType = unknown,
+        EnumTree = stdTree, EnumList = stdList, EnumInfo = stdInfoCollection, EnumSign = stdSignature,
     }
 
     //时间单位
