@@ -168,3 +168,106 @@ Friend NotInheritable Class NodeKey
     Friend Const spk As String = "-"
     Friend Const sFwl As String = "-"
 End Class
+
+''' <summary>The kinds of a template's print properties (ESSheetProp.PropType): a sheet's page setup is 1, as the core
+''' stores it.</summary>
+Public Enum CESEnum_PropType
+    PrtSheet = 1
+End Enum
+
+''' <summary>The template checks of ModMain_CBase on the template's local copy (LocalDB's ES_v_Rtfs, ES_v_Rtts).</summary>
+Public Module TmpCheckSql
+    ''' <summary>The fields of the template's (?) other tables whose cells overlap a field of table ? on its sheet: the
+    ''' table (cRtId), the field (cName) and its rows and columns (cRfRt, cCfCt).</summary>
+    Public Const g_SQL_ValidFldsRng As String =
+        "select t.DtName as cRtId, f.FldName as cName, f.Rf || '-' || f.Rt as cRfRt, f.Cf || '-' || f.Ct as cCfCt " &
+        "from ES_v_Rtfs f join ES_v_Rtts t on t.RtId = f.RtId and t.RttId = f.RttId " &
+        "where exists (select 1 from ES_v_Rtfs m where m.RtId = ? and m.RttId = ? and m.RtId = f.RtId " &
+        "and m.SheetId = f.SheetId and m.RttId <> f.RttId and f.Rf <= m.Rt and m.Rf <= f.Rt and f.Cf <= m.Ct and m.Cf <= f.Ct)"
+End Module
+
+''' <summary>
+''' The display columns of userDisplayCols (the user's ShowField setting: DISPLAYCOL elements with a columnType
+''' attribute and COLUMN children): element and attribute names, column keys (upper case, as GetColName compares
+''' them) and list types, each its own name.
+''' </summary>
+Friend Module DisplayColConst
+    Friend Const DISPlAYCOL As String = "DISPLAYCOL"
+    Friend Const COLUMN As String = "COLUMN"
+    Friend Const COLUMN_TYPE As String = "columnType"
+    Friend Const COLUMN_NAME As String = "columnName"
+    Friend Const COLUMN_BARCODE As String = "COLUMN_BARCODE"
+    Friend Const COLUMN_BOOK_NAME As String = "COLUMN_BOOK_NAME"
+    Friend Const COLUMN_CALL_NO As String = "COLUMN_CALL_NO"
+    Friend Const COLUMN_DATE_BORROW As String = "COLUMN_DATE_BORROW"
+    Friend Const COLUMN_EMP_REG_DATE As String = "COLUMN_EMP_REG_DATE"
+    Friend Const COLUMN_EMP_REG_LIBRARY As String = "COLUMN_EMP_REG_LIBRARY"
+    Friend Const COLUMN_EMP_REG_LOGON_NAME As String = "COLUMN_EMP_REG_LOGON_NAME"
+    Friend Const COLUMN_EMP_REG_REASON As String = "COLUMN_EMP_REG_REASON"
+    Friend Const COLUMN_IN_DATE_TIME As String = "COLUMN_IN_DATE_TIME"
+    Friend Const COLUMN_IN_LIBRARY_NAME As String = "COLUMN_IN_LIBRARY_NAME"
+    Friend Const COLUMN_IN_LOGON_NAME As String = "COLUMN_IN_LOGON_NAME"
+    Friend Const COLUMN_IN_METHOD_NAME As String = "COLUMN_IN_METHOD_NAME"
+    Friend Const COLUMN_IN_READER_BARCODE As String = "COLUMN_IN_READER_BARCODE"
+    Friend Const COLUMN_IN_READER_NAME As String = "COLUMN_IN_READER_NAME"
+    Friend Const COLUMN_LIBRARY_BORROW_NAME As String = "COLUMN_LIBRARY_BORROW_NAME"
+    Friend Const COLUMN_LIBRARY_RETURN_NAME As String = "COLUMN_LIBRARY_RETURN_NAME"
+    Friend Const COLUMN_LOGON_NAME_BORROW As String = "COLUMN_LOGON_NAME_BORROW"
+    Friend Const COLUMN_LOGON_NAME_RETURN As String = "COLUMN_LOGON_NAME_RETURN"
+    Friend Const COLUMN_READER_BARCODE As String = "COLUMN_READER_BARCODE"
+    Friend Const COLUMN_READER_NAME As String = "COLUMN_READER_NAME"
+    Friend Const COLUMN_RETURN_DATE As String = "COLUMN_RETURN_DATE"
+    Friend Const COLUMN_TYPE_BOOK_VALUE As String = "COLUMN_TYPE_BOOK_VALUE"
+    Friend Const COLUMN_TYPE_BORROW_VALUE As String = "COLUMN_TYPE_BORROW_VALUE"
+    Friend Const COLUMN_TYPE_EMP_REG_VALUE As String = "COLUMN_TYPE_EMP_REG_VALUE"
+    Friend Const COLUMN_TYPE_IN_VALUE As String = "COLUMN_TYPE_IN_VALUE"
+    Friend Const COLUMN_TYPE_READER_VALUE As String = "COLUMN_TYPE_READER_VALUE"
+    Friend Const DEFAULT_COLS_BOOK As String = "DEFAULT_COLS_BOOK"
+    Friend Const DEFAULT_COLS_READER As String = "DEFAULT_COLS_READER"
+End Module
+
+''' <summary>The document tree's node kinds under DMCode's names (DMKey.NodeIcon): a folder, the documents' root, a
+''' document repository, its unmanaged files and the found documents.</summary>
+Friend Enum NodeType
+    kFolderType = DMTvType.FolderRW
+    kDmBaseType = DMTvType.Docs
+    kDmType = DMTvType.Doc
+    kDmFileType = DMTvType.DocWithNoManage
+    kDmDocType = DMTvType.FindDocs
+End Enum
+
+''' <summary>The file and folder pickers the facade, the data export and the file pop-up open.</summary>
+Friend Module ModFolder
+    ''' <summary>A file to open (isOpen) or to save as, starting in initDir; "" when cancelled.</summary>
+    Friend Function SelectFileDlg(filter As String, isOpen As Boolean, initDir As String) As String
+        Return SelectFileDlg(filter, "", isOpen, initDir, DialogResult.OK, False)
+    End Function
+
+    ''' <summary>
+    ''' The picked file (fileName proposed), or with multiSelect the picked files joined by "|"; "" unless the dialog
+    ''' ends with okResult.
+    ''' </summary>
+    Friend Function SelectFileDlg(filter As String, fileName As String, isOpen As Boolean, initDir As String,
+                                  okResult As DialogResult, multiSelect As Boolean) As String
+        Using dlg As FileDialog = If(isOpen, New OpenFileDialog With {.Multiselect = multiSelect}, CType(New SaveFileDialog, FileDialog))
+            dlg.Filter = filter
+            dlg.FileName = fileName
+            If initDir <> "" Then dlg.InitialDirectory = initDir
+            If dlg.ShowDialog() <> okResult Then Return ""
+            Return String.Join("|", dlg.FileNames)
+        End Using
+    End Function
+End Module
+
+''' <summary>The system columns of a data list (cGetData's aliases of the case id and the work item id).</summary>
+Friend NotInheritable Class ES_FldId
+    Friend Const CES_RCID As String = "_rcId"
+    Friend Const CES_CWI_ID As String = "_wiId"
+End Class
+
+''' <summary>The named columns of the data grids (the execute-page column a list may hold).</summary>
+Friend NotInheritable Class CESResxCompatibility
+    Friend Enum ESColumn
+        ExecutePageCol
+    End Enum
+End Class

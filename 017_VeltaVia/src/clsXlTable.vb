@@ -163,6 +163,23 @@ Public Class XlTable
             Return m_oCFlds(index)
         End Get
     End Property
+    ''' <summary>The case book's and the facade's names of Fld.</summary>
+    Public ReadOnly Property Item(ByVal index) As XlField
+        Get
+            Return Fld(index)
+        End Get
+    End Property
+    Public ReadOnly Property Field(ByVal index) As XlField
+        Get
+            Return Fld(index)
+        End Get
+    End Property
+    ''' <summary>The fields, keyed by their LocalName.</summary>
+    Public ReadOnly Property Fields() As Collection
+        Get
+            Return m_oCFlds
+        End Get
+    End Property
     ''' <summary>交叉表</summary>
     Public Property IsCross() As Boolean
         Get
