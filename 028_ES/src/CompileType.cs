@@ -18,6 +18,8 @@ public enum CESENUM_DMDOCS_FILTER : int {
 public enum CESENUM_DMDOC_STATE : int {
     kDmDocStateReadonly = 0,
     kDmDocStateCheckedout = 1,
+    // VeltaVia's document dialogs
+    enumCheckOut = kDmDocStateCheckedout, enumNormal = kDmDocStateReadonly,
 }
 public enum CESENUM_DMLOG_OBJTYPE : int {
     kObjUnknow = 0,
@@ -28,6 +30,8 @@ public enum CESENUM_DMLOG_OBJTYPE : int {
     ESc_DMLOG_PS_DEL = kObjIsRepository,
     ESc_DMLOG_PS_STATE = kObjIsFolder,
     ESc_DMLOG_PS_KEY = kObjIsDoc,
+    // VeltaVia's document dialogs
+    COBJTYPE_DOC = kObjIsDoc, DMLOG_OBJTYPE_DOC = kObjIsDoc, Doc = kObjIsDoc, DMLOG_OBJTYPE_FOLDER = kObjIsFolder,
 }
 public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpUnknow = 0,
@@ -41,6 +45,8 @@ public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpTransfer = 8,
     kDmLogOpChangeFolder = 9,
     kDmLogOpOnlineOpen = 10,
+    // VeltaVia's document log (frmDm_showDmLogs)
+    DMLOG_OPTYPE_CANCELCHECKOUT = kDmLogOpCancelCheckOut, DMLOG_OPTYPE_CHECKIN = kDmLogOpCheckIn, DMLOG_OPTYPE_CHECKOUT = kDmLogOpCheckOut, DMLOG_OPTYPE_DELETE = kDmLogOpDelete, DMLOG_OPTYPE_UPDATE = kDmLogOpUpdate,
 }
 public enum CESEnum_AclType : int {
     CreDir = 1,
@@ -333,6 +339,8 @@ public enum CESEnum_DOCCOLS_DM : int {
     Size = 19,
     Flag = 20,
     DMTvType = 21,
+    // VeltaVia's document list (uo_DmsData, frmDm_*)
+    CheckStat = State, DOCID = Id, DOCCOLS_DM_DocID = Id, CHECKOUTBY = CheckOutById, REPID = DMId, PATHNAME = Path, LOCALPATHNAME = CopyLoc, DOCCHECKOUTNAME = CheckoutByName, LASTOPERATE = OperateTime, DocVersion = VersionDM,
 }
 public enum CESEnum_DataFormat_UseRange : int {
     OnlyData = 0,
@@ -409,6 +417,8 @@ public enum CESEnum_ExportFileType : int {
     PDF = PdfOnly,
     PDFAndWord = All,
     Word = WordOrExcelOnly,
+    // the template properties (frmDgn_TmpProp)
+    ExportExcel = WordOrExcelOnly, ExportPDF = PdfOnly, ExportPDFAndExcel = All,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
@@ -618,6 +628,8 @@ public enum CESEnum_KeyName : int {
     RtName = esByRt,
     keyLogName = esbylogin,
     knId = esById,
+    // VeltaVia's dialogs: by id (the primary key) or by number
+    ById = esById, CESKN_Id = esById, ByPrimaryKey = esById, No = esByNo,
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -749,6 +761,8 @@ public enum CESEnum_OrdType : int {
     Cs_Ord_Asc = eOrderByAsc,
     None = eOrderByNone,
     Ord_Modify_Down = eOrderByDesc,
+    // VeltaVia's dialogs
+    eOrdNone = eOrderByNone, esOrder_Asce = eOrderByAsc, esOrder_Desc = eOrderByDesc,
 }
 public enum CESEnum_OuterLinkPara : int {
     loginName = 1,
@@ -763,6 +777,8 @@ public enum CESEnum_PromptPrint : int {
     SaveExcelPrint = 1,
     SaveDefPrint = 2,
     noneAutoPrint = SaveNoPrint,
+    // the template properties (frmDgn_TmpProp): no print prompt, print one, print the chosen
+    None = SaveNoPrint, ESPPND = SaveNoPrint, PrintOneIfPointed = SaveExcelPrint, PrintJBIfPointed = SaveDefPrint,
 }
 public enum CESEnum_ProtectType : int {
     noProtect = 0,
@@ -771,6 +787,8 @@ public enum CESEnum_ProtectType : int {
     NoneProtect = noProtect,
     AllProtect = protectAll,
     PartProtect = protectPartial,
+    // the template properties (frmDgn_TmpProp): all, none, part
+    ESPTFL = protectAll, ESPTND = noProtect, ESPTPT = protectPartial, ProtectSome = protectPartial,
 }
 /// <summary>
 /// The numbers identify stored password formats, so keep existing values unchanged or saved

@@ -407,7 +407,9 @@ namespace CLDBCommon
         Year = tuYear,
         min = tuMinute,
         minute = tuMinute,
-    }
+        // VeltaVia's dialogs
+        Hour = tuHour, TimeUnit_Hour = tuHour, TimeUnit_Min = tuMinute,
+}
 
     public enum CESEnum_UserContentType
     {
