@@ -183,6 +183,21 @@ public enum CESEnum_BaseType : int {
     xsdDecimal = esBaseTypeNum,
     // VeltaVia's data export: link fields (exported as their text) and picture fields (kept apart).
     CES_RLFBase = esBaseTypeLink, CES_BlobBase = esBaseTypePic,
+    // The other names of VeltaVia's case book, facade and dialogs: files and links, pictures, long text, text, dates,
+    // numbers, fingerprints.
+    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink,
+    image = esBaseTypePic, picture = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
+    ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
+    cCEPIC = esBaseTypePic, PicO = esBaseTypePic, Photo = esBaseTypePic,
+    memo = esBaseTypeNText, CLOB = esBaseTypeNText,
+    enumString = esBaseTypeString, dtString = esBaseTypeString, TextType = esBaseTypeString, eBhString = esBaseTypeString,
+    TChar = esBaseTypeString, FormatText = esBaseTypeString,
+    enumDateTime = esBaseTypeDate, ftDatetime = esBaseTypeDate, dtDate = esBaseTypeDate, DateType = esBaseTypeDate,
+    esbt_Date = esBaseTypeDate, ESEnum_BaseType_Date = esBaseTypeDate,
+    enumLong = esBaseTypeNum, enumDouble = esBaseTypeNum, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
+    dtInteger = esBaseTypeNum, dtDecimal = esBaseTypeNum, dtMoney = esBaseTypeNum, esbt_Integer = esBaseTypeNum,
+    esbt_Currency = esBaseTypeNum, Num = esBaseTypeNum, ESEnum_BaseType_Number = esBaseTypeNum,
+    eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
