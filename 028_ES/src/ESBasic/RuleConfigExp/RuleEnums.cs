@@ -63,6 +63,13 @@ namespace ESBasic.RuleConfigExp
         LinkSpecSvsRtTable = eLinkOptionalRt,
         None = enolink,
         NotLink = enolink,
+        // VeltaVia's names (its hyperlink dialog's eEdCel_*: to a URL, to a template, to a template a column names, to
+        // the file server).
+        NoLink = enolink,
+        eEdCel_ToUrl = eLinkToURL, eXlLinkIsUrl = eLinkToURL, TRANS_LINKTYPE_URL = eLinkToURL, OuterWebLink = eLinkToURL,
+        eEdCel_ToTmp_RowCol = eLinkToRt, TRANS_LINKTYPE_RT = eLinkToRt, RtLink = eLinkToRt,
+        eEdCel_ToTmp_Column = eLinkOptionalRt,
+        eEdCel_ToDisc_ForceFillCol = eLinkToNetDisk,
     }
 
     public enum Enum_ListApplyTo
