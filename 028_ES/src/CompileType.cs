@@ -506,6 +506,8 @@ public enum CESEnum_IdPartType : int {
     dateVar = 3,
     Num = 4,
     thisCaseVar = 5,
+    // the field standard dialog's names (frmDgn_FldStds)
+    EsIdPartText = FixText, EsIdPartSysVar = sysVar, EsIdPartDateVar = dateVar, EsIdPartAutoInc = Num, EsIdPartRtfFld = thisCaseVar,
 }
 /// <summary>
 /// This sets how often a numbering sequence restarts. none, 0, means it never resets, and always,
@@ -640,11 +642,15 @@ public enum CESEnum_ListGrpType : int {
     GrpSelf = 1,
     GrpOther = 2,
     Cs_ListGrp_Tree = GrpSelf,
+    // VeltaVia's names
+    ESDtl_Ls_VH_Type_Other = GrpOther,
 }
 public enum CESEnum_LocType : int {
     other = 0,
     address = 1,
     location = 2,
+    // VeltaVia's names
+    cCEunspecific = other,
 }
 public enum CESEnum_LogType : int {
     AutoTask = 0,

@@ -130,8 +130,10 @@ namespace CommonLib
     {
         cantBackTo = 0,
         backToSender,
-        backToStarter
-    }
+        backToStarter,
+        // the workflow designer's names
+        enuReturn_NA = cantBackTo, enuReturn_Sender = backToSender, enuReturn_Starter = backToStarter, FromLast = backToSender, FromFirst = backToStarter,
+}
 
     public enum CESEnum_UserState
     {
@@ -165,8 +167,10 @@ namespace CommonLib
         job = 0,
         Actor = 1,
         byField = 2,
-        User = 3
-    }
+        User = 3,
+        // the workflow designer's names (frmDgn_wfTask*)
+        enuScope_Actor = Actor, enuScope_Field = byField, enuScope_Role = job, enuScope_User = User, AuthByFld = byField, AuthByPerson = User, AuthByRole = job, AuthByStep = Actor,
+}
 
     /// <summary>
     /// InAuthScopes is written last but is 0, while Assign is 1 and AssignInAuthScopes 2; the
@@ -179,7 +183,9 @@ namespace CommonLib
         InAuthScopes = 0,
         /// <summary>No authorization type: a task whose auth was never set (none is stored).</summary>
         None = -1,
-    }
+        // the workflow designer's names
+        enuAuth_Manual = Assign,
+}
 
     //消息提示方式
     //0-不提示，1-待办提示，2-截止提示，3-完成提示，4-短信提示，5-新闻提示
@@ -191,8 +197,10 @@ namespace CommonLib
         done,
         sms,
         news,
-        wxAndding
-    }
+        wxAndding,
+        // the notice designer's numbered kinds (frmDgn_TmpNotice, frmDgn_CustomNotice)
+        Notice1 = Todo, Notice2 = deadLine, Notice3 = done, Notice4 = sms, Notice5 = news, Notice6 = wxAndding,
+}
 
     public enum CESEnum_wiType
     {
@@ -243,7 +251,9 @@ namespace CommonLib
         noRemind = 0,
         once,
         repeatedly,
-    }
+        // the workflow designer's names
+        IfRemindOnce = once, IfRemindMoreThanOnce = repeatedly,
+}
 
     //时间单位-->数据库中的数据
     public enum CESEnum_wftimeUnit
@@ -253,7 +263,9 @@ namespace CommonLib
         tuDay,
         tuWeek,
         tuMonth,
-    }
+        // the workflow designer's names
+        DAY = tuDay, Week = tuWeek, Weeks = tuWeek, Month = tuMonth,
+}
 
     //所有人/execActor类型1-all,0-select
     public enum CESEnum_wftActorType
@@ -279,8 +291,10 @@ namespace CommonLib
         Interval,
         timePoint,
         IvAndTp,
-        fldtime
-    }
+        fldtime,
+        // the workflow designer's names
+        NONE_DEAD_LINE = noDeadline, NoneLimit = noDeadline, DEAD_DURATION = Interval, EndByXxDay = Interval, DEAD_DAY_TIME = timePoint, EndByXxTime = timePoint, EndByFld = fldtime,
+}
 
     /// <summary>
     /// unknown is -1, so normalTask is 0, startTask 1, transTask 2, JointTask 3, InTask 4; 5 is
@@ -454,7 +468,9 @@ namespace CommonLib
         DataEncry = kUseTypeIsEncode,
         UserSelect = kUseTypeUnknow,
         kUseTypeOf2dBarcode_Write = kUseTypeIsEncode,
-    }
+        // the field standard dialog's barcode use (frmDgn_FldStds)
+        CESU_2dBarcode = kUseTypeIsEncode,
+}
 
     /// <summary>
     /// Values are explicit and not in calendar order (CesTomorrow is 7 after CesYear 6); look
