@@ -27,7 +27,9 @@ namespace ESBasic.RuleConfigExp
         /// <summary>ModUIFunc.InputExp's names of a number and a logical value.</summary>
         实到数 = esDTypeNum,
         逻值 = esDTypeLogic,
-    }
+        // the rule, view and notice dialogs' names for an expression's type
+        ExpBoolean = esDTypeBoolean, EES_Boolean = esDTypeBoolean, ES_TypeBool = esDTypeBoolean, enumBoolean = esDTypeBoolean, ACNT是否 = esDTypeBoolean, esLogical = esDTypeLogic, eBhLexp = esDTypeLogic, esDT_STRING = esDTypeString, esTypeString = esDTypeString, eExp_String = esDTypeString, esETxt = esDTypeString, ES_TypeInt = esDTypeNum, ExpReturnInteger = esDTypeNum, esExpUnknow = esDTypeNone, eBhExp = esDTypeVar,
+}
 
     /// <summary>
     /// normal is 0, so a default or unset value reads as normal, not isNull.
@@ -63,7 +65,9 @@ namespace ESBasic.RuleConfigExp
         LinkSpecSvsRtTable = eLinkOptionalRt,
         None = enolink,
         NotLink = enolink,
-    }
+        // the hyperlink dialogs' names (frmDgn_FldHpl, frmDgn_Tables): a URL, a template by column, one of several by row and column, the file store
+        eEdCel_ToUrl = eLinkToURL, eEdCel_ToTmp_Column = eLinkToRt, eEdCel_ToTmp_RowCol = eLinkOptionalRt, eEdCel_ToDisc_ForceFillCol = eLinkToNetDisk, TRANS_LINKTYPE_URL = eLinkToURL, TRANS_LINKTYPE_RT = eLinkToRt, TRANS_LINKTYPE_IMGRT = eLinkOptionalRt, TRANS_LINKTYPE_IMGNET = eLinkToNetDisk, NoLink = enolink, RtLink = eLinkToRt, MultyLink = eLinkOptionalRt, OuterLink = eLinkToURL, OuterWebLink = eLinkToURL,
+}
 
     public enum Enum_ListApplyTo
     {
@@ -347,7 +351,9 @@ namespace ESBasic.RuleConfigExp
         esExpInAttchFld,
         /// <summary>ModUIFunc.InputExp's name of the default use (not limited to one).</summary>
         基础过滤 = esExpUseForUnknow,
-    }
+        // the rule, view, workflow and notice dialogs' names for what an expression is for
+        RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
+}
 
     public enum Enum_esRuleOp
     {
