@@ -183,6 +183,8 @@ public enum CESEnum_BaseType : int {
     xsdDecimal = esBaseTypeNum,
     // VeltaVia's data export: link fields (exported as their text) and picture fields (kept apart).
     CES_RLFBase = esBaseTypeLink, CES_BlobBase = esBaseTypePic,
+    // VeltaVia's table, field and rule dialogs' names
+    enumDateTime = esBaseTypeDate, enumDouble = esBaseTypeNum, enumLong = esBaseTypeNum, enumString = esBaseTypeString, esbt_Currency = esBaseTypeNum, esbt_Date = esBaseTypeDate, esbt_Integer = esBaseTypeNum, dtDate = esBaseTypeDate, dtDecimal = esBaseTypeNum, dtInteger = esBaseTypeNum, dtMoney = esBaseTypeNum, dtString = esBaseTypeString, DateType = esBaseTypeDate, TextType = esBaseTypeNText, FormatText = esBaseTypeNText, ESEnum_BaseType_Date = esBaseTypeDate, ESEnum_BaseType_Number = esBaseTypeNum, eBhString = esBaseTypeString, Picture = esBaseTypePic, cCEPIC = esBaseTypePic,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -1243,6 +1245,8 @@ public enum CESEnum_TabStyle : int {
     ESSHEET_BIGHEAD1_UP = simple,
     ESSHEET_BIGHEAD2_ONE = simple,
     ESSHEET_BIG_HEAD_DEFINED = simple,
+    // VeltaVia's table and rule dialogs' names
+    eBhTabSZ = cross, eBhTabFZ = simple, cCEMulLineDyn = byRow, cCESingleSheetStatic = simple, Common = simple, ExtendDown = byRow, ExtendRight = byCol, ExtendBoth = cross, esTDhTwo = cross, EW_Tab_Matrix = cross, TableStyleCol = byCol, VerticalTable = byRow, cCEGroup = cross,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
