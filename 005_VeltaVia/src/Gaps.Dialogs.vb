@@ -67,3 +67,84 @@ Friend NotInheritable Class Sy_App
     ''' <summary>Separates an icon's file from its index ("shell32.dll,-3").</summary>
     Public Const iconlocation As String = ","
 End Class
+
+''' <summary>The table designer's keys (frmDgn_Tables): its toolbar buttons and commands, their icons, the tree's icons, and
+''' the string-table ids of its texts (not in the repository; LoadResString gives the caller's default).</summary>
+Friend Module TablesDesignerKeys
+    Friend Const CMD_ADDFLD As String = "CMD_ADDFLD"
+    Friend Const CMD_ADDFRMFLD As String = "CMD_ADDFRMFLD"
+    Friend Const CMD_ADD_TBL As String = "CMD_ADD_TBL"
+    Friend Const CMD_DEFINE As String = "CMD_DEFINE"
+    Friend Const CMD_DELALLFLDS As String = "CMD_DELALLFLDS"
+    Friend Const CMD_DELFLD As String = "CMD_DELFLD"
+    Friend Const CMD_DELGSTARTFLD As String = "CMD_DELGSTARTFLD"
+    Friend Const CMD_DOWN As String = "CMD_DOWN"
+    Friend Const CMD_RECALL As String = "CMD_RECALL"
+    Friend Const CMD_SELECTFLD As String = "CMD_SELECTFLD"
+    Friend Const CMD_UP As String = "CMD_UP"
+    Friend Const ICON_FLD As String = "ICON_FLD"
+    Friend Const ICON_FLDS As String = "ICON_FLDS"
+    Friend Const ICON_GRP As String = "ICON_GRP"
+    Friend Const ICON_ORD As String = "ICON_ORD"
+    Friend Const ICON_TABLE As String = "ICON_TABLE"
+    Friend Const ICON_TABLES As String = "ICON_TABLES"
+    Friend Const RES_ADDFIELD As String = "RES_ADDFIELD"
+    Friend Const RES_ADDFIELD_CAL As String = "RES_ADDFIELD_CAL"
+    Friend Const RES_ADDRSTER As String = "RES_ADDRSTER"
+    Friend Const RES_ADDTABLE As String = "RES_ADDTABLE"
+    Friend Const RES_CREATE As String = "RES_CREATE"
+    Friend Const RES_CREATERSTER As String = "RES_CREATERSTER"
+    Friend Const RES_DELFIELD As String = "RES_DELFIELD"
+    Friend Const RES_DELFIELDS As String = "RES_DELFIELDS"
+    Friend Const RES_DELSTRC As String = "RES_DELSTRC"
+    Friend Const RES_DELTABLE As String = "RES_DELTABLE"
+    Friend Const RES_DOWN As String = "RES_DOWN"
+    Friend Const RES_GRPFLDADD As String = "RES_GRPFLDADD"
+    Friend Const RES_GRPFLDDEL As String = "RES_GRPFLDDEL"
+    Friend Const RES_RECALL As String = "RES_RECALL"
+    Friend Const RES_RECREATERSTER As String = "RES_RECREATERSTER"
+    Friend Const RES_SAVE As String = "RES_SAVE"
+    Friend Const RES_SELECTFLD As String = "RES_SELECTFLD"
+    Friend Const RES_UP As String = "RES_UP"
+    Friend Const RID_ASC As String = "RID_ASC"
+    Friend Const RID_DESC As String = "RID_DESC"
+    Friend Const ResID_FldEmptyDataType As String = "ResID_FldEmptyDataType"
+    Friend Const ResID_NoOrdFld As String = "ResID_NoOrdFld"
+    Friend Const SID_TABLECREATED As String = "SID_TABLECREATED"
+    Friend Const STR_BaseTypeFileForStdCode As String = "STR_BaseTypeFileForStdCode"
+    Friend Const STR_BaseTypeUIOrFile As String = "STR_BaseTypeUIOrFile"
+    Friend Const TB_ADDFIELD As String = "TB_ADDFIELD"
+    Friend Const TB_CREATERSTER As String = "TB_CREATERSTER"
+    Friend Const TB_DELALLFIELDS As String = "TB_DELALLFIELDS"
+    Friend Const TB_DELFIELD As String = "TB_DELFIELD"
+    Friend Const TB_DELSTRUCTURE As String = "TB_DELSTRUCTURE"
+    Friend Const TB_DELTABLE As String = "TB_DELTABLE"
+    Friend Const TB_LOADTABLE As String = "TB_LOADTABLE"
+    Friend Const TB_RECREATERSTER As String = "TB_RECREATERSTER"
+    Friend Const TB_SAVE_STRC As String = "TB_SAVE_STRC"
+End Module
+
+''' <summary>The run-time pickers' names (frmRun_PopTree, frmRun_PopList): the local table of a tree's nodes that the core's
+''' ESStdTreeRepo.CreateLocalData makes ("Tree_" and the tree's id; key, text, parent key) and the child count the picker
+''' reads beside them, the one-character prefix of a node's key, and the list's group tree (root, key prefix, the
+''' separators of its group fields' indexes and of their names).</summary>
+Friend Module PopConst
+    Friend Const STD_TREE_TABLENAME_PREX As String = "Tree_"
+    Friend Const K_COL As String = "k"
+    Friend Const V_COL As String = "v"
+    Friend Const Fk_COL As String = "fk"
+    Friend Const Rs_C_COL As String = "c"
+    Friend Const cNODEKEYPREFIX As String = "K"
+    Friend Const RUN_SELECTTREE_ROOT As String = "Root"
+    Friend Const RUN_SELECTTREE_KEYPREFIX As String = "K"
+    Friend Const RUN_SELECTTREE_SPLITERINDEX As String = ","
+    Friend Const RUN_SELECTTREE_SPLITERSTR As String = "|"
+    Friend Const RUN_SELECTTREE_STARTSTR As String = RUN_SELECTTREE_SPLITERSTR
+    Friend Const RUN_SELECTTREE_ENDSTR As String = RUN_SELECTTREE_SPLITERSTR
+End Module
+
+''' <summary>The view designer's ids (frmDgn_View): its texts are the string table's from 37000 on, the number of the
+''' error each reports (Err.Raise(37033, , LoadResString(g_iBaseCtlResMin + 33 …))).</summary>
+Friend Module ViewDesignerConst
+    Friend Const g_iBaseCtlResMin As Integer = 37000
+End Module

@@ -5,6 +5,9 @@ Partial Public Class frmDgn_TmpProp
     ''' Column numbers start at 1 and each member counts up from the one before, so inserting or
     ''' reordering members shifts every later column index.
     ''' </summary>
+    ''' <summary>The text of a ticked right in the rights grid (the check cell's value as text).</summary>
+    Private Const m_NoteChecked As String = "True"
+
     Private Enum CESEnum_GrdCol
         AuthTypeDesc = 1        '1
         RoleName
