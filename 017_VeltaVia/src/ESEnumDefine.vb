@@ -54,6 +54,22 @@ Public Enum CESEnum_TabStyle
     iTypeTableRemedy = byCol
     predefinedType = simple
 
+    ''' <summary>The table and rule dialogs' names: a cross table (eBhTabSZ, esTDhTwo, a matrix, a group), a fixed one (eBhTabFZ),
+    ''' one extending down, right or both ways.</summary>
+    eBhTabSZ = cross
+    eBhTabFZ = simple
+    cCEMulLineDyn = byRow
+    cCESingleSheetStatic = simple
+    Common = simple
+    ExtendDown = byRow
+    ExtendRight = byCol
+    ExtendBoth = cross
+    esTDhTwo = cross
+    EW_Tab_Matrix = cross
+    TableStyleCol = byCol
+    VerticalTable = byRow
+    cCEGroup = cross
+
 End Enum
 
 ''' <summary>

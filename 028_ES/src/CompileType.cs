@@ -1245,8 +1245,6 @@ public enum CESEnum_TabStyle : int {
     ESSHEET_BIGHEAD1_UP = simple,
     ESSHEET_BIGHEAD2_ONE = simple,
     ESSHEET_BIG_HEAD_DEFINED = simple,
-    // VeltaVia's table and rule dialogs' names
-    eBhTabSZ = cross, eBhTabFZ = simple, cCEMulLineDyn = byRow, cCESingleSheetStatic = simple, Common = simple, ExtendDown = byRow, ExtendRight = byCol, ExtendBoth = cross, esTDhTwo = cross, EW_Tab_Matrix = cross, TableStyleCol = byCol, VerticalTable = byRow, cCEGroup = cross,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
