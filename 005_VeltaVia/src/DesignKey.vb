@@ -6,7 +6,7 @@ Public Class DesignKey
     ''' Builds a full path under the application folder without opening the file, so a missing icon
     ''' only shows up where the path is used.
     ''' </summary>
-    Friend Shared Function NodeIcon(ByVal tp As Integer) As String
+    Friend Shared Function NodeIcon(Optional ByVal tp As Integer = 0) As String
         Select Case tp
             Case 1
                 NodeIcon = My.Application.Info.DirectoryPath + "\Resources\Design\Key\Treenodelist.ico"
