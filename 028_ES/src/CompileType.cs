@@ -183,21 +183,15 @@ public enum CESEnum_BaseType : int {
     xsdDecimal = esBaseTypeNum,
     // VeltaVia's data export: link fields (exported as their text) and picture fields (kept apart).
     CES_RLFBase = esBaseTypeLink, CES_BlobBase = esBaseTypePic,
-    // The other names of VeltaVia's case book, facade and dialogs: files and links, pictures, long text, text, dates,
-    // numbers, fingerprints.
+    // VeltaVia's table, field and rule dialogs' names
+    enumDateTime = esBaseTypeDate, enumDouble = esBaseTypeNum, enumLong = esBaseTypeNum, enumString = esBaseTypeString, esbt_Currency = esBaseTypeNum, esbt_Date = esBaseTypeDate, esbt_Integer = esBaseTypeNum, dtDate = esBaseTypeDate, dtDecimal = esBaseTypeNum, dtInteger = esBaseTypeNum, dtMoney = esBaseTypeNum, dtString = esBaseTypeString, DateType = esBaseTypeDate, TextType = esBaseTypeNText, FormatText = esBaseTypeNText, ESEnum_BaseType_Date = esBaseTypeDate, ESEnum_BaseType_Number = esBaseTypeNum, eBhString = esBaseTypeString, Picture = esBaseTypePic, cCEPIC = esBaseTypePic,
+    // The other names of VeltaVia's case book and facade: files and links, pictures, long text, fingerprints.
     stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink,
-    image = esBaseTypePic, picture = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
+    image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
     ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
-    cCEPIC = esBaseTypePic, PicO = esBaseTypePic, Photo = esBaseTypePic,
-    memo = esBaseTypeNText, CLOB = esBaseTypeNText,
-    enumString = esBaseTypeString, dtString = esBaseTypeString, TextType = esBaseTypeString, eBhString = esBaseTypeString,
-    TChar = esBaseTypeString, FormatText = esBaseTypeString,
-    enumDateTime = esBaseTypeDate, ftDatetime = esBaseTypeDate, dtDate = esBaseTypeDate, DateType = esBaseTypeDate,
-    esbt_Date = esBaseTypeDate, ESEnum_BaseType_Date = esBaseTypeDate,
-    enumLong = esBaseTypeNum, enumDouble = esBaseTypeNum, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
-    dtInteger = esBaseTypeNum, dtDecimal = esBaseTypeNum, dtMoney = esBaseTypeNum, esbt_Integer = esBaseTypeNum,
-    esbt_Currency = esBaseTypeNum, Num = esBaseTypeNum, ESEnum_BaseType_Number = esBaseTypeNum,
-    eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
+    PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
+    TChar = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
+    Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -521,6 +515,8 @@ public enum CESEnum_IdPartType : int {
     dateVar = 3,
     Num = 4,
     thisCaseVar = 5,
+    // the field standard dialog's names (frmDgn_FldStds)
+    EsIdPartText = FixText, EsIdPartSysVar = sysVar, EsIdPartDateVar = dateVar, EsIdPartAutoInc = Num, EsIdPartRtfFld = thisCaseVar,
 }
 /// <summary>
 /// This sets how often a numbering sequence restarts. none, 0, means it never resets, and always,
@@ -655,11 +651,15 @@ public enum CESEnum_ListGrpType : int {
     GrpSelf = 1,
     GrpOther = 2,
     Cs_ListGrp_Tree = GrpSelf,
+    // VeltaVia's names
+    ESDtl_Ls_VH_Type_Other = GrpOther,
 }
 public enum CESEnum_LocType : int {
     other = 0,
     address = 1,
     location = 2,
+    // VeltaVia's names
+    cCEunspecific = other,
 }
 public enum CESEnum_LogType : int {
     AutoTask = 0,
