@@ -18,6 +18,8 @@ public enum CESENUM_DMDOCS_FILTER : int {
 public enum CESENUM_DMDOC_STATE : int {
     kDmDocStateReadonly = 0,
     kDmDocStateCheckedout = 1,
+    // VeltaVia's document dialogs
+    enumCheckOut = kDmDocStateCheckedout, enumNormal = kDmDocStateReadonly,
 }
 public enum CESENUM_DMLOG_OBJTYPE : int {
     kObjUnknow = 0,
@@ -28,6 +30,8 @@ public enum CESENUM_DMLOG_OBJTYPE : int {
     ESc_DMLOG_PS_DEL = kObjIsRepository,
     ESc_DMLOG_PS_STATE = kObjIsFolder,
     ESc_DMLOG_PS_KEY = kObjIsDoc,
+    // VeltaVia's document dialogs
+    COBJTYPE_DOC = kObjIsDoc, DMLOG_OBJTYPE_DOC = kObjIsDoc, Doc = kObjIsDoc, DMLOG_OBJTYPE_FOLDER = kObjIsFolder,
 }
 public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpUnknow = 0,
@@ -41,6 +45,8 @@ public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpTransfer = 8,
     kDmLogOpChangeFolder = 9,
     kDmLogOpOnlineOpen = 10,
+    // VeltaVia's document log (frmDm_showDmLogs)
+    DMLOG_OPTYPE_CANCELCHECKOUT = kDmLogOpCancelCheckOut, DMLOG_OPTYPE_CHECKIN = kDmLogOpCheckIn, DMLOG_OPTYPE_CHECKOUT = kDmLogOpCheckOut, DMLOG_OPTYPE_DELETE = kDmLogOpDelete, DMLOG_OPTYPE_UPDATE = kDmLogOpUpdate,
 }
 public enum CESEnum_AclType : int {
     CreDir = 1,
@@ -180,6 +186,17 @@ public enum CESEnum_BaseType : int {
     // VeltaVia's frmDgn_FldProp.
     text = esBaseTypeString, Finger = esBaseTypeFpTmp,
     xsdDecimal = esBaseTypeNum,
+    // VeltaVia's data export: link fields (exported as their text) and picture fields (kept apart).
+    CES_RLFBase = esBaseTypeLink, CES_BlobBase = esBaseTypePic,
+    // VeltaVia's table, field and rule dialogs' names
+    enumDateTime = esBaseTypeDate, enumDouble = esBaseTypeNum, enumLong = esBaseTypeNum, enumString = esBaseTypeString, esbt_Currency = esBaseTypeNum, esbt_Date = esBaseTypeDate, esbt_Integer = esBaseTypeNum, dtDate = esBaseTypeDate, dtDecimal = esBaseTypeNum, dtInteger = esBaseTypeNum, dtMoney = esBaseTypeNum, dtString = esBaseTypeString, DateType = esBaseTypeDate, TextType = esBaseTypeNText, FormatText = esBaseTypeNText, ESEnum_BaseType_Date = esBaseTypeDate, ESEnum_BaseType_Number = esBaseTypeNum, eBhString = esBaseTypeString, Picture = esBaseTypePic, cCEPIC = esBaseTypePic,
+    // The other names of VeltaVia's case book and facade: files and links, pictures, long text, fingerprints.
+    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink,
+    image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
+    ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
+    PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
+    TChar = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
+    Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -204,6 +221,8 @@ public enum CESEnum_CaxDocType : int {
     CaxTypeProe = 2,
     CaxTypeSldWorks = 3,
     kCaxTypeUnknown = CaxTypeUnknown,
+    /// <summary>A file an Office program opens (VeltaVia's document management keeps its name without the extension).</summary>
+    kCaxTypeOffice = 4,
 }
 public enum CESEnum_CaxOpType : int {
     none = 0,
@@ -334,6 +353,8 @@ public enum CESEnum_DOCCOLS_DM : int {
     Size = 19,
     Flag = 20,
     DMTvType = 21,
+    // VeltaVia's document list (uo_DmsData, frmDm_*)
+    CheckStat = State, DOCID = Id, DOCCOLS_DM_DocID = Id, CHECKOUTBY = CheckOutById, REPID = DMId, PATHNAME = Path, LOCALPATHNAME = CopyLoc, DOCCHECKOUTNAME = CheckoutByName, LASTOPERATE = OperateTime, DocVersion = VersionDM,
 }
 public enum CESEnum_DataFormat_UseRange : int {
     OnlyData = 0,
@@ -410,6 +431,8 @@ public enum CESEnum_ExportFileType : int {
     PDF = PdfOnly,
     PDFAndWord = All,
     Word = WordOrExcelOnly,
+    // the template properties (frmDgn_TmpProp)
+    ExportExcel = WordOrExcelOnly, ExportPDF = PdfOnly, ExportPDFAndExcel = All,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
@@ -497,6 +520,8 @@ public enum CESEnum_IdPartType : int {
     dateVar = 3,
     Num = 4,
     thisCaseVar = 5,
+    // the field standard dialog's names (frmDgn_FldStds)
+    EsIdPartText = FixText, EsIdPartSysVar = sysVar, EsIdPartDateVar = dateVar, EsIdPartAutoInc = Num, EsIdPartRtfFld = thisCaseVar,
 }
 /// <summary>
 /// This sets how often a numbering sequence restarts. none, 0, means it never resets, and always,
@@ -621,6 +646,8 @@ public enum CESEnum_KeyName : int {
     knId = esById,
     // IESWebCore.UserCanNewCase's spelling: the key is the template's id.
     KN_RT = esById,
+    // VeltaVia's dialogs: by id (the primary key) or by number
+    ById = esById, CESKN_Id = esById, ByPrimaryKey = esById, No = esByNo,
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -631,11 +658,15 @@ public enum CESEnum_ListGrpType : int {
     GrpSelf = 1,
     GrpOther = 2,
     Cs_ListGrp_Tree = GrpSelf,
+    // VeltaVia's names
+    ESDtl_Ls_VH_Type_Other = GrpOther,
 }
 public enum CESEnum_LocType : int {
     other = 0,
     address = 1,
     location = 2,
+    // VeltaVia's names
+    cCEunspecific = other,
 }
 public enum CESEnum_LogType : int {
     AutoTask = 0,
@@ -752,6 +783,8 @@ public enum CESEnum_OrdType : int {
     Cs_Ord_Asc = eOrderByAsc,
     None = eOrderByNone,
     Ord_Modify_Down = eOrderByDesc,
+    // VeltaVia's dialogs
+    eOrdNone = eOrderByNone, esOrder_Asce = eOrderByAsc, esOrder_Desc = eOrderByDesc,
 }
 public enum CESEnum_OuterLinkPara : int {
     loginName = 1,
@@ -766,6 +799,8 @@ public enum CESEnum_PromptPrint : int {
     SaveExcelPrint = 1,
     SaveDefPrint = 2,
     noneAutoPrint = SaveNoPrint,
+    // the template properties (frmDgn_TmpProp): no print prompt, print one, print the chosen
+    None = SaveNoPrint, ESPPND = SaveNoPrint, PrintOneIfPointed = SaveExcelPrint, PrintJBIfPointed = SaveDefPrint,
 }
 public enum CESEnum_ProtectType : int {
     noProtect = 0,
@@ -774,6 +809,8 @@ public enum CESEnum_ProtectType : int {
     NoneProtect = noProtect,
     AllProtect = protectAll,
     PartProtect = protectPartial,
+    // the template properties (frmDgn_TmpProp): all, none, part
+    ESPTFL = protectAll, ESPTND = noProtect, ESPTPT = protectPartial, ProtectSome = protectPartial,
 }
 /// <summary>
 /// The numbers identify stored password formats, so keep existing values unchanged or saved
