@@ -3,7 +3,6 @@ Option Compare Text
 Imports ESBasic
 Imports ESUtil
 Imports ESCore3
-Imports Interop.CoCESFileUtilsLib
 
 Partial Public Class frmRun_PopSign
     Inherits VeltaVia.BaseDialogForm

@@ -1,0 +1,32 @@
+''' <summary>The run-time pop-ups of a case's cells, as the signed-in user.</summary>
+<Collection("ES database")>
+Public Class PopupDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>A handwritten signature (frmRun_PopSign on the handwriting pad): signed and confirmed, the pop-up closes at
+    ''' once with the picture saved in the user's work folder, its name and path.</summary>
+    <Fact>
+    Public Sub HandwrittenSignatureGivesItsSavedPicture()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim t As New Timer() With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim pad As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "frmHWSignPad")
+                               If pad Is Nothing OrElse Not pad.Visible Then Return
+                               t.Stop()
+                               CType(pad.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                           End Sub
+        t.Start()
+        Dim watch As New DialogWatch()
+        Dim id As Integer = -1, name As String = "", path As String = ""
+        Assert.Equal(DialogResult.OK, New frmRun_PopSign().ShowAndReturn(False, True, id, name, path))
+        Assert.Empty(watch.Seen)
+        Assert.Equal(0, id)
+        Assert.StartsWith(st.loginInfo.workDir, path)
+        Assert.True(IO.File.Exists(path))
+        Assert.Equal(IO.Path.GetFileName(path), name)
+    End Sub
+End Class
