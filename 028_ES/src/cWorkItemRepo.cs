@@ -2071,7 +2071,8 @@ public class cWorkItemRepo :BOSet
 
             cESParams paras = new cESParams();
             string retSql = "";
-            if (state == CESEnum_wiState.wiState_Wait)
+            // wiState_Any (the web's to-do list, wiStatusAll) is the user's to-do items too.
+            if (state == CESEnum_wiState.wiState_Wait || state == CESEnum_wiState.wiState_Any)
             {
                 retSql = "select " + selStr + ",CreDate AS _creDate from ES_v_Wi_todo a WITH(NOLOCK) where TodoUserId=<userId>";
             }

@@ -87,7 +87,7 @@ Public Class PageHost
 
     ''' <summary>What the session holds under key (as text).</summary>
     Public Function SessionValue(key As String) As String
-        Return If(m_session(key), "").ToString()
+        Return If(DirectCast(m_session, IHttpSessionState)(key), "").ToString()
     End Function
 
     Private Function Context(page As String, query As String, form As String, output As TextWriter, Optional xhr As Boolean = False) As HttpContext
@@ -97,7 +97,7 @@ Public Class PageHost
         Return ctx
     End Function
 
-    ''' <summary>A browser's GET, or its POST of a form.</summary>
+    ''' <summary>A browser's GET, or its POST of a form (with the browser's User-Agent, which pages read).</summary>
     Private Class Request
         Inherits SimpleWorkerRequest
         Private ReadOnly m_form As Byte()
@@ -132,6 +132,7 @@ Public Class PageHost
         Public Overrides Function GetKnownRequestHeader(index As Integer) As String
             If m_form IsNot Nothing AndAlso index = HeaderContentType Then Return "application/x-www-form-urlencoded"
             If m_form IsNot Nothing AndAlso index = HeaderContentLength Then Return m_form.Length.ToString()
+            If index = HeaderUserAgent Then Return "Mozilla/5.0 (X11; Linux x86_64) Firefox/128.0"
             Return MyBase.GetKnownRequestHeader(index)
         End Function
     End Class

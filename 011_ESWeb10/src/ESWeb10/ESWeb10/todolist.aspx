@@ -10,7 +10,10 @@
 <asp:LinkButton ID="btnBatchDowi" runat="server" />
 <asp:LinkButton ID="btnBatchBackwi" runat="server" />
 <asp:UpdatePanel ID="UpdatePanel1" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<asp:DataGrid ID="dbGrid1" runat="server" />
+<asp:DataGrid ID="dbGrid1" runat="server"><Columns>
+<asp:TemplateColumn><ItemTemplate><input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:ButtonColumn CommandName="dowi" /><asp:ButtonColumn CommandName="backwi" /><asp:ButtonColumn /><asp:HyperLinkColumn /><asp:ButtonColumn CommandName="undo" />
+</Columns></asp:DataGrid>
 <asp:Label ID="lblRecordNum" runat="server" />
 <asp:LinkButton ID="btnFirst" runat="server" />
 <asp:Label ID="lblFirst" runat="server" />

@@ -4108,3 +4108,12 @@ select distinct d.UserId, d.DeptId
 from ES_UserRole_Dept d
 join ES_Role r on r.RoleId = d.RoleId and r.RoleName = 'Dept Admin'
 ;
+-- ES_v_BOAclUser: a user's grant rows on a business object (a banner, a template, a query …), given to him or to a role
+-- of his in ES_Acl, with the object's name and type (cESBannerRepo.GetAll, cACMgr, cBORepo).
+create or replace view ES_v_BOAclUser as
+select a.ObjId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.C, a.U, a.D, a.Prt, a.SaveLocal, a.Export, a.CreateWord,
+    a.Lock, a.Unlock, a.CanWatchWfProc, b.ObjName, b.ObjType
+from ES_Acl a
+join ES_BO b on b.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+;
