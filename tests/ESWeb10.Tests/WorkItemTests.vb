@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>The work item pages behind the login: the list of work items being done (Doing.aspx).</summary>
+''' <summary>The work item pages behind the login: the list of work items being done (Doing.aspx) and dealing a batch (todoBatch.aspx).</summary>
 <Collection("site")>
 Public Class WorkItemTests
     Private ReadOnly m_site As AppSite
@@ -16,5 +16,25 @@ Public Class WorkItemTests
         m_site.Pages.LogIn(AppSite.AppDb, 1)
         Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/Doing.aspx")
         Assert.True(page.Contains("Count the pallets"), page)
+    End Sub
+
+    ''' <summary>Dealing work items in a batch (todoBatch.aspx, as the to-do list opens it): its OK hands the work items to
+    ''' cESM.DealWis, which stops where the core's case handling is blocked (README): cESM's table of the case's work items is
+    ''' hidden (an empty name), and the page shows the core's error.</summary>
+    <Fact>
+    Public Sub ABatchOfWorkItemsIsDealt()
+        Dim table As Lorsario.Zenvaro.Core.ESRtTable = Nothing
+        Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Purchase orders", table)
+        m_site.AppSql("insert into ES_WfTask (TId, RtId, TName) values (802, '" & t.RtId & "', 'Check')")
+        m_site.AppSql("insert into ES_RepCase (RcId, RtId, RcDesc, FillDate, fillUser, HidState) values ('RC802', '" & t.RtId & "', 'Order 802', localtimestamp, 1, 0)")
+        m_site.AppSql("insert into ES_WorkItem (WiId, State, TId, RcId, CreBy, CreByName, CreDate, WiDesc) values ('WT802', 0, 802, 'RC802', 1, 'Admin', localtimestamp, 'Check order 802')")
+        m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT802', 1, 0)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/todoBatch.aspx?tid=802&rtid=" & t.RtId & "&swiIds=WT802&srcIds=RC802"
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        form("btnOk") = "OK"
+        form.Remove("btnCancel")
+        Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.Contains("Error in cESM.DealWis: Field 'tid' not defined in table ''", Uri.UnescapeDataString(answer.Replace("+", " ")))
     End Sub
 End Class
