@@ -20,4 +20,47 @@ Public Class AdminTests
         Assert.True(page.Contains(name), page)
         Assert.Matches("errNum\W+54709", m_site.Pages.Open("ESWeb10/ESWeb10/SetESAFPlan.aspx?op=save", "name=" & name & "&sch=0|1|1111111|1|1|08:30|1|0&rtIds=", True))
     End Sub
+
+    ''' <summary>The user page (sysUser.aspx) saves a new user of a department, as the administrator fills it; a user without a name is refused.</summary>
+    <Fact>
+    Public Sub TheAdministratorSavesAUser()
+        Dim login As String = "kfisher" & DateTime.Now.ToString("HHmmssfff")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/sysUser.aspx?deptId=74&deptName=Logistics"
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        For Each radio As String In form.Keys.Where(Function(k) k.StartsWith("rdo")).ToList()
+            form.Remove(radio)
+        Next
+        form("txtLogin") = login
+        form("hidName") = "Kim Fisher"
+        form("txtDept") = "Logistics"
+        form("hidDeptId") = "74"
+        form("selState") = "0"
+        form("btnOk") = "OK"
+        Dim post As Func(Of Dictionary(Of String, String), String) = Function(f) m_site.Pages.Open(url, String.Join("&", f.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Dim answer As String = post(form)
+        Assert.True(m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "' and UserName = 'Kim Fisher' and DeptId = 74") = 1, answer)
+        form("txtLogin") = login & "b"
+        form("hidName") = ""
+        post(form)
+        Assert.Equal(0, m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "b'"))
+    End Sub
+
+    ''' <summary>The role pages list the built-in roles (sysRolesSet.aspx) and a role's members (sysRole.aspx): the administrator in Administrators.</summary>
+    <Fact>
+    Public Sub TheRolesAndTheirMembersAreListed()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Assert.Contains(">Administrators<", m_site.Pages.Open("ESWeb10/ESWeb10/sysRolesSet.aspx"))
+        Dim members As String = m_site.Pages.Open("ESWeb10/ESWeb10/sysRole.aspx?roleId=2&roleName=Administrators")
+        Assert.True(members.Contains(">Admin<"), members)
+    End Sub
+
+    ''' <summary>The login log (log.aspx) holds the administrator's login, which the site records after the licence check.</summary>
+    <Fact>
+    Public Sub TheLoginIsInTheLog()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/log.aspx")
+        Assert.Matches("<td>" & DateTime.Now.ToString("MM/dd/yyyy") & " [0-9:]+</td><td>&nbsp;</td><td>Admin</td>", page)
+    End Sub
 End Class

@@ -3,7 +3,10 @@
 <head runat="server"><title>ES</title></head>
 <body>
 <form id="form1" runat="server">
-<asp:DataGrid ID="dbGrid1" runat="server" />
+<asp:DataGrid ID="dbGrid1" runat="server" AutoGenerateColumns="False"><Columns>
+<asp:BoundColumn DataField="rcId" Visible="False" /><asp:BoundColumn DataField="wiId" Visible="False" /><asp:BoundColumn DataField="description" />
+<asp:BoundColumn DataField="logtime" /><asp:BoundColumn DataField="repName" /><asp:BoundColumn DataField="operator" />
+</Columns></asp:DataGrid>
 <asp:Label ID="lblRecordNum" runat="server" />
 <asp:LinkButton ID="btnFirst" runat="server" />
 <asp:Label ID="lblFirst" runat="server" />

@@ -21,7 +21,7 @@
 <input type="button" id="btnSelDept" runat="server" />
 <div id="tab3" runat="server"></div>
 <div id="divAclUsers" runat="server"></div>
-<asp:DataGrid ID="grd" runat="server" />
+<asp:DataGrid ID="grd" runat="server"><Columns><asp:TemplateColumn><ItemTemplate> <input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn></Columns></asp:DataGrid>
 <input type="button" id="btnAdd" runat="server" />
 <input type="button" id="btnDel" runat="server" />
 <asp:Button ID="btnOk" runat="server" />

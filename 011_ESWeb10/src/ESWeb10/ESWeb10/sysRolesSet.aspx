@@ -7,7 +7,7 @@
 <input type="button" id="btnProp" runat="server" />
 <asp:Button ID="btnDelete" runat="server" />
 <input type="button" id="btnRoleUser" runat="server" />
-<asp:DataGrid ID="grd" runat="server" />
+<asp:DataGrid ID="grd" runat="server"><Columns><asp:TemplateColumn><ItemTemplate> <input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn></Columns></asp:DataGrid>
 <asp:Label ID="lblRecordNum" runat="server" />
 <asp:LinkButton ID="btnFirst" runat="server" />
 <asp:Label ID="lblFirst" runat="server" />
