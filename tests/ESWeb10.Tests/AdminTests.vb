@@ -63,4 +63,27 @@ Public Class AdminTests
         Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/log.aspx")
         Assert.Matches("<td>" & DateTime.Now.ToString("MM/dd/yyyy") & " [0-9:]+</td><td>&nbsp;</td><td>Admin</td>", page)
     End Sub
+
+    ''' <summary>An account request (a user waiting for audit, as main_userreqN records it) is passed on sysRegUser.aspx into a
+    ''' department, or rejected with the reason.</summary>
+    <Fact>
+    Public Sub AnAccountRequestIsPassedOrRejected()
+        m_site.AppSql("delete from ES_User where UserId in (75, 76)")
+        m_site.AppSql("delete from ES_UserRegInfo where UserId in (75, 76)")
+        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState, RegState) values (75, 0, 0, 'Ann Lee', 'alee', '', 3, 1), (76, 0, 0, 'Bob Ray', 'bray', '', 3, 1)")
+        m_site.AppSql("insert into ES_UserRegInfo (UserId, RegTime, UserName, UserLogin, RegState) values (75, localtimestamp, 'Ann Lee', 'alee', 1), (76, localtimestamp, 'Bob Ray', 'bray', 1)")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        For Each audit As String() In {New String() {"75", "rdoPass", ""}, New String() {"76", "rdoNotPass", "Unknown to the staff office"}}
+            Dim url As String = "ESWeb10/ESWeb10/sysRegUser.aspx?userId=" & audit(0) & "&deptId=74&deptName=Logistics"
+            Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+            form("audit") = audit(1)
+            form("txtReason") = audit(2)
+            form("btnOk") = "OK"
+            Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+            Assert.True(answer.Contains("ReturnUsersSet(true)"), answer)
+        Next
+        Assert.Equal(1, m_site.AppRows("select 1 from ES_User where UserId = 75 and RegState = 2 and DeptId = 74"))
+        Assert.Equal(1, m_site.AppRows("select 1 from ES_UserRegInfo where UserId = 76 and RegState = 3 and NoPassReason = 'Unknown to the staff office'"))
+    End Sub
 End Class
