@@ -9,7 +9,7 @@
 <asp:RadioButton ID="rdoNotPass" runat="server" GroupName="audit" />
 <input type="text" id="txtDept" runat="server" />
 <input type="button" id="btnSelDept" runat="server" />
-<asp:DataGrid ID="grd" runat="server" EnableViewState="False"><Columns><asp:TemplateColumn><ItemTemplate> <input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn></Columns></asp:DataGrid>
+<asp:DataGrid ID="grd" runat="server"><Columns><asp:TemplateColumn><ItemTemplate> <input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn></Columns></asp:DataGrid>
 <asp:TextBox ID="txtReason" runat="server" />
 <asp:Button ID="btnOk" runat="server" />
 <input type="hidden" id="hidSuperDeptId" runat="server" />

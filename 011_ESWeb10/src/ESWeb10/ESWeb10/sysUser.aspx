@@ -36,7 +36,7 @@
 <select id="selUser" runat="server"></select>
 <div id="tab3" runat="server"></div>
 <div id="divRoles" runat="server"></div>
-<asp:DataGrid ID="grd" runat="server" AutoGenerateColumns="False" EnableViewState="False"><Columns><asp:TemplateColumn><ItemTemplate> <input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:DataGrid ID="grd" runat="server" AutoGenerateColumns="False"><Columns><asp:TemplateColumn><ItemTemplate> <input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="id" /><asp:BoundColumn DataField="roleName" /><asp:BoundColumn DataField="builtIn" />
 <asp:TemplateColumn><ItemTemplate> <asp:TextBox runat="server" /> <asp:TextBox runat="server" /></ItemTemplate></asp:TemplateColumn>
 </Columns></asp:DataGrid>
