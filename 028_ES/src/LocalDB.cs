@@ -7,8 +7,8 @@ using CLDBCommon;
 /// </summary>
 public class LocalDB : BaseDBOperator
 {
-    /// <summary>The template definitions the local repositories read (ESRtTableRepo.GetAll_Local, ESRtFieldRepo …).</summary>
-    static readonly string[] TemplateTables = { "ES_Rtts", "ES_v_Rtts", "ES_Rtfs", "ES_v_Rtfs", "ES_RtfLink", "ES_v_RtfLink",
+    /// <summary>The template definitions the local repositories read (cTmpRepo.GetOne_Local, ESRtTableRepo.GetAll_Local, ESRtFieldRepo …).</summary>
+    static readonly string[] TemplateTables = { "ES_Tmp", "ES_TmpProp", "ES_Rtts", "ES_v_Rtts", "ES_Rtfs", "ES_v_Rtfs", "ES_RtfLink", "ES_v_RtfLink",
         "ES_RTF_STD", "ES_v_RtfStd", "ES_v_RtfMatchOnSameFld", "ES_WorkFlow", "ES_WfTask", "ES_AttchFld", "ES_RuleQry",
         "ES_RuleWebApiReader", "ES_DataTable" };
     /// <summary>The work tables of a case (the columns cESM and cRuleAgent write), emptied before the next case's data is written.</summary>

@@ -36,7 +36,7 @@ namespace ES_Tests
             repo.Connect(db.Dba());
             int dealt = -1;
             string tasks = repo.GetWfTasks(rtId, ref dealt);
-            Assert.Equal(new[] { "ACT:" + approve + ":Approve", "ACT:" + review + ":Review", "Approve", "Close", "Review" },
+            Assert.Equal(new[] { "ACT:" + approve + ":Approve", "ACT:" + review + ":Review", "Approve", "Close", "Review" }.OrderBy(t => t, StringComparer.Ordinal),
                 tasks.Split(',').OrderBy(t => t, StringComparer.Ordinal));
             Assert.Equal(0, dealt);
         }

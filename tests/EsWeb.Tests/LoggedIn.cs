@@ -82,6 +82,8 @@ namespace EsWeb.Tests
             Conn = new ConnInfo { m_stateForEsCore3 = st, loginAppName = EsDatabase.AppDb, UserLoginName = u.Login, connCount = 1,
                 addLogOnLogout = true, feature = feature, un = 100, licType = 1, HasWorkFlow = true };
             Conn.localDBKey = Conn.SesId + " " + st.db;
+            // The session ids start again with each new test database: a local database an earlier run left under this key goes.
+            File.Delete(Path.Combine(Path.GetTempPath(), Conn.localDBKey + ".db"));
             Conn.m_stateForEsCore3.webLocalDBKey = Conn.localDBKey;
             Conn.localDba = localDB.NewDB(Conn.m_stateForEsCore3);
             Conn.m_oUserOption = users.GetOption(u.Id);

@@ -119,6 +119,13 @@ namespace EsWeb.Tests
             return wiId;
         }
 
+        /// <summary>User u's grant on template t (ES_Acl): read, fill in, update, delete and export.</summary>
+        public void Grant(cTmp t, ESUser u)
+        {
+            Exec(Dba(), "insert into ES_Acl (AuthId, ObjId, AuthBy, UserId, R, C, U, D, Export) select coalesce(max(AuthId), 0) + 1, "
+                + t.ObjId + ", 0, " + u.Id + ", 1, 1, 1, 1, 1 from ES_Acl");
+        }
+
         /// <summary>The application database as its administrator (user 1) works in it.</summary>
         public CESTypeConnState AdminSt()
         {

@@ -1472,7 +1472,7 @@ namespace EsWeb.Controllers
             return Api();
         }
 
-        private string GetColName(string col)
+        internal static string GetColName(string col)
         {
             string colName = "";
             if (!colNameDic.TryGetValue(col.ToLower(), out colName))
@@ -1480,14 +1480,14 @@ namespace EsWeb.Controllers
             return colName;
         }
 
-        private string GetDefaultCol(string sType)
+        internal static string GetDefaultCol(string sType)
         {
             string cols = "";
             if (!defaultCol.TryGetValue(sType, out cols))
                 cols = "";
             return cols;
         }
-        private string SetDefaultCol(string sType, bool bName)
+        internal static string SetDefaultCol(string sType, bool bName)
         {
             var xml = new XmlDocument();
             string cols = GetDefaultCol(sType);
@@ -1524,7 +1524,7 @@ namespace EsWeb.Controllers
              ,{ "working", "CreByName,CreDate,dlDate,datatable" }
             };
 
-        private void ReplaceCol(ref XmlElement Node)
+        internal static void ReplaceCol(ref XmlElement Node)
         {
             var newXml = new XmlDocument();
             var newXmldata = newXml.CreateElement("field");

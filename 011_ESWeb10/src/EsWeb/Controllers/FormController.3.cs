@@ -303,7 +303,7 @@ namespace EsWeb.Controllers
 			// the thread has no request context of its own; the worker stores it in
 			// Pubfunc.HttpContext before doing any work.
 			var t = new Thread(new ParameterizedThreadStart(Export.Invoke));
-			t.Start(HttpContext);
+			t.Start(System.Web.HttpContext.Current);
 
 			// Waits at most two seconds. A short export is reported as finished in this response;
 			// otherwise the client collects it later with the token.

@@ -3913,6 +3913,17 @@ from ES_Acl a
 join ES_Tmp t on t.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
 ;
+-- ES_v_TmpAclUser_r (cTmpRepo.GetUserAuthData_: the rights a user reads a template's data with): the user's grant rows that
+-- let him read, with their scope and function rights.
+create or replace view ES_v_TmpAclUser_r as
+select t.RtId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.ReadScope, a.PartInProc, a.FillBySub, a.FillBySuper, a.ByFlds, a.ExpSpec,
+    a.HiddenFlds, a.C, a.U, a.D, a.SelfUpd, a.Export, a.ExportList, a.Prt, a.Lock, a.Unlock, a.InitData, a.DeleteDetails, a.InitPic,
+    a.CanWatchWfProc, a.BatchUpd
+from ES_Acl a
+join ES_Tmp t on t.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+where a.R = 1
+;
 -- ES_v_QryAclUser (ESQryRepo: a query's rights, the users its reminders go to): a row for each right on a query granted to
 -- the user or to one of the user's roles.
 create or replace view ES_v_QryAclUser as
@@ -4109,4 +4120,9 @@ create or replace view ES_v_DeptAdmin as
 select distinct d.UserId, d.DeptId
 from ES_UserRole_Dept d
 join ES_Role r on r.RoleId = d.RoleId and r.RoleName = 'Dept Admin'
+;
+-- A task's print rights on a case dealt and read there (cGetData's lists read them).
+alter table ES_WfTask add column if not exists PrtEnabled int
+;
+alter table ES_WfTask add column if not exists PrtReadEnabled int
 ;

@@ -251,18 +251,27 @@ namespace EsWeb.Models
             repo.Add(item);
         }
 
-        /// <summary>The display fields the user chose for a list kind ("report", "working", "export" …), per template.</summary>
+        /// <summary>
+        /// The columns a list of kind (report, work, works, working, workings, export) shows, as the core's GetData reads
+        /// them: the user's field element of that kind (of rtId when one is saved for it) from the option ShowField
+        /// (&lt;fields&gt;&lt;field name="…"&gt;&lt;c&gt;col&lt;/c&gt;…&lt;/field&gt;&lt;/fields&gt;), else the default columns (none for a kind
+        /// without defaults, such as export).
+        /// </summary>
         public static string GetShowField(CESType_UserOption opt, string kind, string rtId)
         {
-            if (opt == null || string.IsNullOrEmpty(opt.ShowField)) return "";
-            try
+            var doc = new XmlDocument();
+            XmlElement fields = doc.CreateElement("fields");
+            if (opt != null && !string.IsNullOrEmpty(opt.ShowField))
             {
-                var doc = new XmlDocument();
                 doc.LoadXml(opt.ShowField);
-                var node = doc.DocumentElement.SelectSingleNode(kind + (string.IsNullOrEmpty(rtId) ? "" : "[@rtId='" + rtId + "']"));
-                return node == null ? "" : (node.Attributes["flds"]?.Value ?? node.InnerText);
+                fields = doc.DocumentElement;
             }
-            catch (XmlException) { return ""; }
+            var field = (XmlElement)(fields.SelectSingleNode("field[@name='" + kind + "' and @rtId='" + rtId + "']") ?? fields.SelectSingleNode("field[@name='" + kind + "']"));
+            if (field == null)
+                return Controllers.DMController.GetDefaultCol(kind) == "" ? "<field name=\"" + kind + "\" />" : Controllers.DMController.SetDefaultCol(kind, true);
+            Controllers.DMController.ReplaceCol(ref field);
+            field.SetAttribute("name", kind);
+            return field.OuterXml;
         }
 
         #endregion
@@ -975,10 +984,11 @@ namespace EsWeb.Models
 
         /// <summary>
         /// Keeps a file for a later download under token (a new key when token is empty) and returns the key. The bytes
-        /// come from ms, or the file stays at path; progress runs 0–100 while a file is made, -1 when that failed (err).
+        /// come from ms, or the file stays at path; progress runs 0–100 while a file is made, -1 when that failed (err); by
+        /// default 100 for a file given (bytes or path), 0 (pending) for the empty entry an export leaves until it is done.
         /// </summary>
         public static string SaveFile(UserCache cache, Stream ms, string name, string contentType, string token,
-            int progress = 100, string msg = "", string err = "", string path = "")
+            int? progress = null, string msg = "", string err = "", string path = "")
         {
             if (string.IsNullOrEmpty(token)) token = Guid.NewGuid().ToString("N");
             var file = cache.Get<CacheFile>(token) ?? new CacheFile();
@@ -992,7 +1002,7 @@ namespace EsWeb.Models
                 file.Content = buf.ToArray();
             }
             if (!string.IsNullOrEmpty(path)) file.Path = path;
-            file.Progress = progress;
+            file.Progress = progress ?? (ms != null || !string.IsNullOrEmpty(path) ? 100 : 0);
             file.Message = msg;
             file.Error = err;
             cache.Set(token, file);
@@ -1167,7 +1177,7 @@ namespace EsWeb.Models
                 {
                     var c = r.CreateCell(col + j);
                     object v = dr[j];
-                    if (v is IConvertible && !(v is string) && !(v is DateTime) && !(v is bool) && !(v is char)) c.SetCellValue(Convert.ToDouble(v));
+                    if (v is IConvertible && !(v is DBNull) && !(v is string) && !(v is DateTime) && !(v is bool) && !(v is char)) c.SetCellValue(Convert.ToDouble(v));
                     else c.SetCellValue(v == DBNull.Value || v == null ? "" : v is DateTime ? ((DateTime)v).ToString("yyyy-MM-dd HH:mm:ss") : v.ToString());
                 }
             }

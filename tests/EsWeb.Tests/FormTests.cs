@@ -1,0 +1,77 @@
+using System.Linq;
+using System.Threading;
+using CLDBCommon;
+using CommonLib;
+using ES_Tests;
+using Lorsario.Zenvaro.Core;
+using Newtonsoft.Json.Linq;
+using NPOI.SS.UserModel;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>A template's data as the signed-in user's form pages read it (FormController, api/Form/…).</summary>
+    [Collection("site")]
+    public class FormTests
+    {
+        readonly Site m_site;
+
+        public FormTests(Site site)
+        {
+            m_site = site;
+        }
+
+        [Fact]
+        public void TheFormsDataListsItsCasesAndExportsThemToExcel()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(u), ref table);
+            string rcId = m_site.Unique("RC");
+            Site.Exec(m_site.Dba(), "insert into ES_RepCase (RcId, RtId, State, HidState) values ('" + rcId + "', '" + t.RtId + "', 1, 0)");
+            Site.Exec(m_site.Dba(), "insert into " + table.Name + " (" + ESCreateDB.SqlHelper.SysFldName(CESEnum_SysFld.sysRcId) + ", Item) values ('" + rcId + "', 'Bolts')");
+            m_site.Grant(t, u);
+            var web = new LoggedIn(m_site, u);
+
+            JToken data = LoggedIn.Ok(web.Get("api/Form/GetData?rtId=" + t.RtId));
+            Assert.True((int?)data["total"] == 1, data.ToString());
+            Assert.Contains("Bolts", data["rows"].ToString());
+
+            JToken file = LoggedIn.Ok(web.Post("api/Form/ExportAsync", new { rtId = t.RtId, isAll = true }));
+            for (int i = 0; i < 60 && (int)file["progress"] != -1 && (int)file["progress"] != (int)EsWeb.Models.CESEnum_UploadFileStatus.Success; i++)
+            {
+                Thread.Sleep(500);
+                file = LoggedIn.Ok(web.Get("api/File/ExportResult?tk=" + (string)file["tk"]));
+            }
+            Assert.True(string.IsNullOrEmpty((string)file["err"]), file.ToString());
+            var xlsx = web.Send("GET", "api/File/DownloadFile?tk=" + (string)file["tk"]);
+            Assert.True(xlsx.Body.Length > 2 && xlsx.Body[0] == 'P' && xlsx.Body[1] == 'K', xlsx.Status + ": " + xlsx.Text);
+            ISheet sheet = WorkbookFactory.Create(new System.IO.MemoryStream(xlsx.Body)).GetSheetAt(0);
+            Assert.Contains("Bolts", Enumerable.Range(0, sheet.LastRowNum + 1).Select(r => sheet.GetRow(r)).Where(r => r != null)
+                .SelectMany(r => r.Cells).Select(c => c.ToString()));
+        }
+
+        /// <summary>
+        /// The initial-data page of a template with a workflow offers the steps a user deals (cWorkflowRepo.GetWfTasks's
+        /// ACT: entries) and counts the work items already dealt.
+        /// </summary>
+        [Fact]
+        public void TheInitialDataPageOffersTheWorkflowsStepsAndCountsTheDealtItems()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            cTmp t;
+            string rcId;
+            string wiId = m_site.StartProcess(u, out t, out rcId);
+            var web = new LoggedIn(m_site, u);
+
+            JToken page = LoggedIn.Ok(web.Get("api/Form/GetInitTbls?rtId=" + t.RtId));
+            Assert.True((bool)page["hasWf"]);
+            int tId = System.Convert.ToInt32(m_site.Scalar("select TId from ES_WorkItem where WiId = '" + wiId + "'"));
+            Assert.Equal(new[] { "ACT:" + tId + ":Fill in" }, page["acts"].Select(a => (string)a["a"]));
+            Assert.Equal(0, (int)page["totalRec"]);
+
+            Site.Exec(m_site.Dba(), "update ES_WorkItem set State = " + (int)CESEnum_wiState.wiState_Com + " where WiId = '" + wiId + "'");
+            Assert.Equal(1, (int)LoggedIn.Ok(web.Get("api/Form/GetInitTbls?rtId=" + t.RtId))["totalRec"]);
+        }
+    }
+}
