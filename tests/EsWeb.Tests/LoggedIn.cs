@@ -51,7 +51,7 @@ namespace EsWeb.Tests
                     FilterConfig.RegisterGlobalFilters(GlobalFilters.Filters);
                     s_started = true;
                 }
-            var ses = new CESType_Session { Computer = "tests", Ip = "127.0.0.1", Db = EsDatabase.AppDb, UserId = user.Id,
+            var ses = new CESType_Session { Computer = "127.0.0.1", Ip = "127.0.0.1", Db = EsDatabase.AppDb, UserId = user.Id,
                 LoginType = CESEnum_LoginType.logESWeb, AuthToken = Guid.NewGuid().ToString(), AuthTokenExpire = DateTime.Now.AddHours(2) };
             var sessions = new ESSessionRepo();
             sessions.Connect(db.App);
@@ -61,6 +61,8 @@ namespace EsWeb.Tests
             st.loginInfo.authToken = ses.AuthToken;
             st.loginInfo.loginOk = true;
             st.loginInfo.loginType = CESEnum_LoginType.logESWeb;
+            st.clientInfo.computerName = ses.Computer;
+            st.clientInfo.ip = ses.Ip;
             st.isWeb = true;
 
             var users = new ESUserRepo();
@@ -135,9 +137,9 @@ namespace EsWeb.Tests
         }
 
         /// <summary>An answer's data, after asserting that the action succeeded (ret 0).</summary>
-        public static JToken Ok(JObject r)
+        public static JToken Ok(JObject r, [System.Runtime.CompilerServices.CallerLineNumber] int line = 0)
         {
-            Assert.True((int?)r["ret"] == 0, r.ToString());
+            Assert.True((int?)r["ret"] == 0, "line " + line + ": " + r);
             return r["data"];
         }
 
