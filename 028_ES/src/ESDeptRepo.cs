@@ -131,16 +131,28 @@ public class ESDeptRepo : BOSet
     }
 
     /// <summary>
-    /// Departments under superId (-1: all), limited to the comma list deptIds when it is given, keyed by their number
-    /// (as the callers look "_root" up); null on an error.
+    /// The departments (outer: -1 all, 0 the inner ones, 1 the outer staff's) in the subtrees of the departments rootIds
+    /// (a comma list; every department when empty), keyed by their number (as the callers look "_root" up); null on an
+    /// error.
     /// </summary>
-    public ESDepts GetList(int superId = -1, string deptIds = "")
+    public ESDepts GetList(int outer = -1, string rootIds = "")
+    {
+        ESDepts all = GetList(string.Empty);
+        if (all == null) return null;
+        string[] roots = (rootIds ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
+        ESDepts list = new ESDepts();
+        foreach (ESDept d in all)
+        {
+            if ((outer == -1 || d.IsOuter == (outer == 1)) && (roots.Length == 0 || Array.Exists(roots, r => (d.Path ?? "").Contains("." + r.Trim() + "."))))
+                list.Add(d.No, d, d.Id);
+        }
+        return list;
+    }
+
+    /// <summary>The departments whose ids are in the comma list deptIds (every department when empty); null on an error.</summary>
+    public ESDepts GetList(string deptIds)
     {
         ClearValues();
-        if (superId != -1)
-        {
-            MainTable.SetFilter("SuperId", superId);
-        }
         if (!string.IsNullOrEmpty(deptIds))
         {
             MainTable.SetFilterIn("DeptId", deptIds);
@@ -161,12 +173,6 @@ public class ESDeptRepo : BOSet
         rs?.Dispose();
         foreach (ESDept d in list) d.HasSon = supers.Contains(d.Id);
         return list;
-    }
-
-    /// <summary>The departments whose ids are in the comma list deptIds.</summary>
-    public ESDepts GetList(string deptIds)
-    {
-        return GetList(-1, deptIds);
     }
 
     /// <summary>Whether the department's number and name are free (no other department holds them); msg tells which is not.</summary>

@@ -505,7 +505,7 @@ namespace EsWeb.Controllers
                     startDate = d1,
                     endDate = d2,
                     Desc = search,
-                }, ref count, pageSize, pageId, sort, order);
+                }, ref count, pageSize, pageId, sort, order, false);
                 if (m_repository.ErrNumber != 0)
                 {
                     EchoError(m_repository);
@@ -559,7 +559,7 @@ namespace EsWeb.Controllers
                     endDate = d2,
                     likeStr = search,
                     deptIds = deptIds
-                }, ref count, pageSize, pageId, sort, order);
+                }, ref count, pageSize, pageId, sort, order, false);
                 if (m_repository.ErrNumber != 0)
                 {
                     EchoError(m_repository);
