@@ -1,0 +1,46 @@
+using System.Linq;
+using CLDBCommon;
+using ES_Tests;
+using Lorsario.Zenvaro.Core;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>Template design (TmpDesignController, api/TmpDesign/…): a template's table and fields saved and read back by a designer.</summary>
+    [Collection("site")]
+    public class TmpDesignTests
+    {
+        readonly Site m_site;
+
+        public TmpDesignTests(Site site)
+        {
+            m_site = site;
+        }
+
+        [Fact]
+        public void ATablesPropertiesAndItsFieldsAreSavedAndReadBack()
+        {
+            ESUser designer = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(designer), ref table);
+            Site.Exec(m_site.Dba(), "insert into ES_DataDomain (DomainId, DomainName, BaseType, L, D) values (9101, 'Text', "
+                + (int)CESEnum_BaseType.esBaseTypeString + ", 50, 0)");
+            // The template's design right (its design rights page, ES_DesignAcl).
+            Site.Exec(m_site.Dba(), "insert into ES_DesignAcl (UserId, ObjId, Dgn) values (" + designer.Id + ", " + t.ObjId + ", 1)");
+            var web = new LoggedIn(m_site, designer);
+
+            LoggedIn.Ok(web.Post("api/TmpDesign/SaveTable", new { RtId = t.RtId, RttId = table.Id, Name = table.Name, Alias = "Order lines", ShowType = 0, StatisticPos = 0 }));
+            int rtfId = (int)LoggedIn.Ok(web.Get("api/TmpDesign/GetRTFields?RtId=" + t.RtId + "&RttId=" + table.Id)).Single()["Id"];
+            string flds = JsonConvert.SerializeObject(new[] { new { Id = rtfId, DataDmId = 9101, Alias = "Article", NotNull = true } });
+            LoggedIn.Ok(web.Post("api/TmpDesign/SaveRtTableFlds", new { RtId = t.RtId, RttId = table.Id, rtTableJson = flds }));
+
+            JToken saved = LoggedIn.Ok(web.Get("api/TmpDesign/GetDataFlds?RtId=" + t.RtId)).Single();
+            Assert.Equal("Order lines", (string)saved["Alias"]);
+            JToken fld = LoggedIn.Ok(web.Get("api/TmpDesign/GetRTField?RtId=" + t.RtId + "&RttId=" + table.Id + "&RtfId=" + rtfId));
+            Assert.Equal("Article", (string)fld["Alias"]);
+            Assert.True((bool)fld["NotNull"]);
+        }
+    }
+}
