@@ -30,7 +30,8 @@ namespace EsWeb.Tests
 
         public Site()
         {
-            Exec(Dba(), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values (1, 'tests', 1, '"
+            Exec(Dba(), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values ("
+                + DBHelper.GetSysId(Dba(), CESEnum_SysId.SysIdWebApiSetting) + ", 'tests', 1, '"
                 + AppKey + "', '" + AppSecret + "', '', 'AddUser,UpdateUser,DeleteUser,DisableUser,EnableUser,GetToDoList,GetQryData,GetReportData,NewCase,DeleteCase,AccountVerify')");
 
             string repo = AppDomain.CurrentDomain.BaseDirectory;

@@ -4140,3 +4140,21 @@ alter table ES_WfTask add column if not exists PrtEnabled int
 ;
 alter table ES_WfTask add column if not exists PrtReadEnabled int
 ;
+-- ES_p_AdjustStdClassPath id, splitChar, stdType (ESStdClassRepo after a class is saved): the Path (".id.id.") and FullName
+-- (the names joined by splitChar) of the class and of every class below it, from its parent's.
+create or replace function ES_p_AdjustStdClassPath(p_id bigint, p_splitChar varchar, p_stdType bigint) returns void as $$
+begin
+    with recursive t as (
+        select c.ClassId, coalesce(p.Path, '.') || c.ClassId || '.' as Path,
+            case when p.ClassId is null then c.ClassName else p.FullName || p_splitChar || c.ClassName end as FullName
+        from ES_StdClass c left join ES_StdClass p on p.ClassId = c.SuperId
+        where c.ClassId = p_id
+        union all
+        select c.ClassId, t.Path || c.ClassId || '.', t.FullName || p_splitChar || c.ClassName
+        from ES_StdClass c join t on c.SuperId = t.ClassId
+    )
+    update ES_StdClass c set Path = t.Path, FullName = t.FullName
+    from t where c.ClassId = t.ClassId;
+end
+$$ language plpgsql
+;

@@ -1,0 +1,44 @@
+using System.Linq;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>
+    /// The modules' pages: an open-API key saved (ModuleController, api/Module/…) that the web API then takes, and a
+    /// class of the standard lists (ComponentController, api/Component/…) saved into the tree and deleted.
+    /// </summary>
+    [Collection("site")]
+    public class ModuleTests
+    {
+        readonly Site m_site;
+
+        public ModuleTests(Site site)
+        {
+            m_site = site;
+        }
+
+        [Fact]
+        public void AnOpenApiKeySavedOnThePageIsTakenByTheWebApi()
+        {
+            var web = new LoggedIn(m_site, m_site.NewUserInRole("Pw-12345", "Administrators"));
+            string key = m_site.Unique("key");
+            LoggedIn.Ok(web.PostJson("api/Module/SaveOpenApi", new { id = 0, name = "ERP", enable = true, key, secret = "s3cret", apis = new[] { "GetToDoList" } }));
+            Assert.Contains(LoggedIn.Ok(web.Get("api/Module/GetAllOpenApi"))["list"], k => (string)k["AppKey"] == key);
+            Assert.Equal(0, (int)m_site.GetToken(appKey: key, secret: "s3cret")["errcode"]);
+        }
+
+        [Fact]
+        public void AStandardListsClassIsSavedIntoTheTreeAndDeleted()
+        {
+            var web = new LoggedIn(m_site, m_site.NewUserInRole("Pw-12345", "Administrators"));
+            string name = m_site.Unique("Units");
+            LoggedIn.Ok(web.Post("api/Component/SaveStdClass", new { name, parent = 0, type = 0 }));
+            JToken tree = LoggedIn.Ok(web.Get("api/Component/GetStdClassTree?stdType=0"))["tree"];
+            JToken node = tree.SingleOrDefault(n => (string)n["Name"] == name);
+            Assert.True(node != null, tree.ToString());
+            LoggedIn.Ok(web.Post("api/Component/DeleteStdClass", new { id = (int)node["Id"] }));
+            Assert.DoesNotContain(LoggedIn.Ok(web.Get("api/Component/GetStdClassTree?stdType=0"))["tree"], n => (string)n["Name"] == name);
+        }
+    }
+}
