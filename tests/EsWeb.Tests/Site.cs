@@ -30,7 +30,8 @@ namespace EsWeb.Tests
 
         public Site()
         {
-            Exec(Dba(), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values (1, 'tests', 1, '"
+            Exec(Dba(), "insert into ES_WebApiSetting (Id, KeyName, Enable, AppKey, AppSecret, AllowObjIds, Names) values ("
+                + DBHelper.GetSysId(Dba(), CESEnum_SysId.SysIdWebApiSetting) + ", 'tests', 1, '"
                 + AppKey + "', '" + AppSecret + "', '', 'AddUser,UpdateUser,DeleteUser,DisableUser,EnableUser,GetToDoList,GetQryData,GetReportData,NewCase,DeleteCase,AccountVerify')");
 
             string repo = AppDomain.CurrentDomain.BaseDirectory;
@@ -117,6 +118,13 @@ namespace EsWeb.Tests
             int wftId = 0;
             Assert.True(procs.Start(t.RtId, starter.RcId, ref wiId, ref piId, ref wftId, ref wftName, starters), procs.ErrDescription);
             return wiId;
+        }
+
+        /// <summary>User u's grant on template t (ES_Acl): read, fill in, update, delete and export.</summary>
+        public void Grant(cTmp t, ESUser u)
+        {
+            Exec(Dba(), "insert into ES_Acl (AuthId, ObjId, AuthBy, UserId, R, C, U, D, Export) select coalesce(max(AuthId), 0) + 1, "
+                + t.ObjId + ", 0, " + u.Id + ", 1, 1, 1, 1, 1 from ES_Acl");
         }
 
         /// <summary>The application database as its administrator (user 1) works in it.</summary>

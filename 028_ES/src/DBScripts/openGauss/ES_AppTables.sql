@@ -3936,6 +3936,17 @@ from ES_Acl a
 join ES_Tmp t on t.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
 ;
+-- ES_v_TmpAclUser_r (cTmpRepo.GetUserAuthData_: the rights a user reads a template's data with): the user's grant rows that
+-- let him read, with their scope and function rights.
+create or replace view ES_v_TmpAclUser_r as
+select t.RtId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.ReadScope, a.PartInProc, a.FillBySub, a.FillBySuper, a.ByFlds, a.ExpSpec,
+    a.HiddenFlds, a.C, a.U, a.D, a.SelfUpd, a.Export, a.ExportList, a.Prt, a.Lock, a.Unlock, a.InitData, a.DeleteDetails, a.InitPic,
+    a.CanWatchWfProc, a.BatchUpd
+from ES_Acl a
+join ES_Tmp t on t.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+where a.R = 1
+;
 -- ES_v_QryAclUser (ESQryRepo: a query's rights, the users its reminders go to): a row for each right on a query granted to
 -- the user or to one of the user's roles.
 create or replace view ES_v_QryAclUser as
@@ -4149,4 +4160,27 @@ select a.ObjId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.C, a.U, a.D, a.P
 from ES_Acl a
 join ES_BO b on b.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
+;
+-- A task's print rights on a case dealt and read there (cGetData's lists read them).
+alter table ES_WfTask add column if not exists PrtEnabled int
+;
+alter table ES_WfTask add column if not exists PrtReadEnabled int
+;
+-- ES_p_AdjustStdClassPath id, splitChar, stdType (ESStdClassRepo after a class is saved): the Path (".id.id.") and FullName
+-- (the names joined by splitChar) of the class and of every class below it, from its parent's.
+create or replace function ES_p_AdjustStdClassPath(p_id bigint, p_splitChar varchar, p_stdType bigint) returns void as $$
+begin
+    with recursive t as (
+        select c.ClassId, coalesce(p.Path, '.') || c.ClassId || '.' as Path,
+            case when p.ClassId is null then c.ClassName else p.FullName || p_splitChar || c.ClassName end as FullName
+        from ES_StdClass c left join ES_StdClass p on p.ClassId = c.SuperId
+        where c.ClassId = p_id
+        union all
+        select c.ClassId, t.Path || c.ClassId || '.', t.FullName || p_splitChar || c.ClassName
+        from ES_StdClass c join t on c.SuperId = t.ClassId
+    )
+    update ES_StdClass c set Path = t.Path, FullName = t.FullName
+    from t where c.ClassId = t.ClassId;
+end
+$$ language plpgsql
 ;
