@@ -15,6 +15,8 @@ namespace MiviBex.Model
         /// CId
         /// </summary>
         public int CId { get; set; }
+        // When the component was made, as ES_BIComponentDAL writes it.
+        public DateTime? CreateTime { get; set; }
         /// <summary>
         /// AId1
         /// </summary>

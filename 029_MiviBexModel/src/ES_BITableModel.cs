@@ -121,11 +121,15 @@ namespace MiviBex.Model
         /// 创建者UserName
         /// </summary>
         public string CreateUser { get; set; }
-        // The columns ES_BITableDAL writes beside the creator: the kind of data table, the last editor.
+        // The columns ES_BITableDAL writes beside the creator: the kind of data table, the last editor,
+        // and whether its data table was found (IsExist, when and why).
         public int TabDtType { get; set; }
         public int ModUserId { get; set; }
         public string ModUser { get; set; }
         public DateTime ModTime { get; set; }
+        public int IsExist { get; set; }
+        public DateTime? ExistTime { get; set; }
+        public string ExistMsg { get; set; }
 
         /// <summary>
         /// 报表字段列表

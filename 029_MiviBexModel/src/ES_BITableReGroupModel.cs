@@ -16,5 +16,7 @@ namespace MiviBex.Model
         public string FilterCond { get; set; }
         public string RuleSpec { get; set; }
         public string Margin { get; set; }
+        // The group's index as ES_BITableReGroupDAL stores it.
+        public int GroupIndex { get; set; }
     }
 }

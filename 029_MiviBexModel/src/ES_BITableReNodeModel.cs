@@ -20,6 +20,10 @@ namespace MiviBex.Model
         public int TableId { get; set; }
         public int NodeTableId { get; set; }
         public string Margin { get; set; }
+        // The node's place as ES_BITableReNodeDAL stores it beside Margin.
+        public int PageId { get; set; }
+        public string Padding { get; set; }
+        public string Style { get; set; }
         /// <summary>
         /// 报表内字段
         /// </summary>

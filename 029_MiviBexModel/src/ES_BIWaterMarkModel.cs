@@ -1,4 +1,6 @@
+using System;
 using MiviBex.Common;
+using Newtonsoft.Json;
 
 namespace MiviBex.Model
 {
@@ -27,5 +29,29 @@ namespace MiviBex.Model
 
         public string Color { get; set; }
 
+        // The watermark row as ES_BIWaterMarkDAL reads it (F_* columns, read under these names):
+        // WaterMarkContent holds the style above (WaterWord … Color) as JSON.
+        public int AppId { get; set; }
+        public string AppName { get; set; }
+        public int Enable { get; set; }
+        public DateTime LastModifyTime { get; set; }
+        public int LastModifyUserId { get; set; }
+        public DateTime CreateTime { get; set; }
+
+        [JsonIgnore]
+        public string WaterMarkContent
+        {
+            get { return JsonConvert.SerializeObject(new { WaterWord, FontFamily, FontStyle, FontSize, Alpha, Position, Color }); }
+            set { if (!string.IsNullOrEmpty(value)) JsonConvert.PopulateObject(value, this); }
+        }
+
+        // The parameters of ES_BIWaterMarkDAL.Update.
+        [JsonIgnore] public int F_Id => Id;
+        [JsonIgnore] public int F_AppId => AppId;
+        [JsonIgnore] public string F_AppName => AppName;
+        [JsonIgnore] public string F_WaterMarkContent => WaterMarkContent;
+        [JsonIgnore] public int F_Enable => Enable;
+        [JsonIgnore] public DateTime F_LastModifyTime => LastModifyTime;
+        [JsonIgnore] public int F_LastModifyUserId => LastModifyUserId;
     }
 }

@@ -185,7 +185,7 @@ namespace MiviBex.DAL
         /// <returns></returns>
         public static int DeleteStatus(int CId, string dbName)
         {
-            string strSql = "DELETE FROM T_BI_ANALYSE_FIELD WHERE CId=@CId";
+            string strSql = "DELETE FROM T_BI_ANALYSE_FIELD WHERE CId=@CId and Status=0";
             try
             {
                 return DBWrapper.DeleteModel(strSql, dbName, new

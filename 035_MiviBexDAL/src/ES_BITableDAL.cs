@@ -168,6 +168,10 @@ namespace MiviBex.DAL
             if (model != null)
             {
                 sb.Append("AND A.DelTime is null ");
+                if (model.TableId > 0)
+                {
+                    sb.Append(" and A.TableId = @TableId");
+                }
                 if (!string.IsNullOrWhiteSpace(model.TableName))
                 {
                     sb.Append(" and TableName = @TableName");

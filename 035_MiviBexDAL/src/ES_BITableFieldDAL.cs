@@ -180,7 +180,7 @@ select Id from ES_DataField where ReNodeId = @SrcReNodeId and Rename  in (select
         public static ES_BITableFieldModel Get(ES_BITableFieldModel model, string dbName)
         {
             StringBuilder sb = new StringBuilder(
- @"SELECT TableFldId,A.TableId,A.FldId,A.Rename,CalFormula,SumMode,OrderNum,GeoType,SrcTableFldId,SrcReNodeId,
+ @"SELECT TableFldId,A.TableId,A.FldId,A.Rename,CalFormula,SumMode,A.OrderNum,GeoType,SrcTableFldId,SrcReNodeId,
 B.TableId,B.Alias,B.Rename,B.DimOrMea,B.ReNodeId,B.Ref,B.FldType,B.DeriveSource,B.ParentFldId,
 B.FldFormat,B.FldLen,B.OrderNum,B.TrimTail,B.TimeFormat,B.UpdateUserId,B.UpdateUser,B.UpdateTime,B.PivotDisplay,B.Visible,B.PrimaryFld,
 B.DimLevel,B.RefDes,B.IsCalculateField,B.IsClientSqlField,B.IsCustomGroup,B.IsSpatialField
@@ -215,7 +215,7 @@ from ES_BITableField A left join ES_DataField   B on A.FldId = B.Id where 1=1 ")
                 }
                 if (model.OrderNum > 0)
                 {
-                    sb.Append(" and OrderNum = @OrderNum");
+                    sb.Append(" and A.OrderNum = @OrderNum");
                 }
                 if (model.GeoType > 0)
                 {
@@ -247,8 +247,8 @@ from ES_BITableField A left join ES_DataField   B on A.FldId = B.Id where 1=1 ")
         public static List<ES_BITableFieldModel> GetList(ES_BITableFieldModel model, string dbName)
         {
             StringBuilder sb = new StringBuilder(
-@"SELECT TableFldId,A.TableId,A.FldId,A.Rename,CalFormula,SumMode,OrderNum,GeoType,SrcTableFldId,SrcReNodeId,
-B.TableId,B.Alias,B.Rename,B.DimOrMea,B.ReNodeId,B.Ref,B.FldType,B.DeriveSource,B.ParentFldId,
+@"SELECT TableFldId,A.TableId,A.FldId,A.Rename,CalFormula,SumMode,A.OrderNum,GeoType,SrcTableFldId,SrcReNodeId,
+B.*,B.TableId,B.Alias,B.Rename,B.DimOrMea,B.ReNodeId,B.Ref,B.FldType,B.DeriveSource,B.ParentFldId,
 B.FldFormat,B.FldLen,B.OrderNum,B.TrimTail,B.TimeFormat,B.Source, B.IsCalculateField,B.IsClientSqlField,B.PrimaryFld,B.UpdateUserId,B.UpdateUser,B.UpdateTime,B.PivotDisplay,B.Visible, B.DimLevel,B.ParentFldId,B.RefDes,A.SrcTableFldId
 from ES_BITableField A left join ES_DataField   B on A.FldId = B.Id where 1=1 ");
             if (model != null)
@@ -265,7 +265,7 @@ from ES_BITableField A left join ES_DataField   B on A.FldId = B.Id where 1=1 ")
             try
             {
                 List<ES_BITableFieldModel> result = DBWrapper.AsList<ES_BITableFieldModel>(DBWrapper.Query<ES_BITableFieldModel, ES_DataFieldModel, ES_BITableFieldModel>(sb.ToString(), dbName,
-                    (ES_BITableFieldModel s, ES_DataFieldModel a) => { s.DataField = a; s.FldId = s.DataField == null ? 0 : s.DataField.FldId; return s; }, model, null, true, "FldId,FldId,TableFldId"));
+                    (ES_BITableFieldModel s, ES_DataFieldModel a) => { s.DataField = a; s.FldId = s.DataField == null ? 0 : s.DataField.FldId; return s; }, model, null, true, "FldId,FldId"));
                 return result;
             }
             catch (Exception ex)

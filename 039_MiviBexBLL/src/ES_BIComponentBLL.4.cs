@@ -228,8 +228,8 @@ namespace MiviBex.BLL
                                             {
                                                 CId = d.CId,
                                                 Title = subComp.Title,
-                                                FilterCond = filterCond,
-                                                RuleSpec = ruleMsg
+                                                FilterCond = ruleMsg,
+                                                RuleSpec = filterCond
                                             });
                                         }
                                         

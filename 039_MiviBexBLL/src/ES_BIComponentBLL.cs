@@ -244,11 +244,11 @@ namespace MiviBex.BLL
         /// </summary>
         public static String GetFastCalModeName(ES_BIAnalyseFldModel afld)
         {
-            if (!fastCalMode_dict.ContainsKey(afld.FastCalMode))
+            if (!FastCalModeDict.ContainsKey(afld.FastCalMode))
             {
                 return "";
             }
-            return "(" + fastCalMode_dict[afld.FastCalMode];
+            return "(" + FastCalModeDict[afld.FastCalMode];
         }
         /// <summary>
         /// 取得汇总方式字段名称
@@ -257,14 +257,14 @@ namespace MiviBex.BLL
         {
             var asFieldName = afld.Rename;
             asFieldName = string.IsNullOrWhiteSpace(asFieldName) ? ES_BITableBLL.GetFldName(afld.BITableField) : asFieldName;
-            return asFieldName + ">" + (sumMode_dict.ContainsKey(afld.SumMode) ? sumMode_dict[afld.SumMode] : "") + "<";
+            return asFieldName + ">" + (SumModeDict.ContainsKey(afld.SumMode) ? SumModeDict[afld.SumMode] : "") + "<";
         }
 
         public static String GetSumModeName(ES_BITableFieldModel tfld)
         {
             var asFieldName = tfld.Rename;
             asFieldName = string.IsNullOrWhiteSpace(asFieldName) ? ES_BITableBLL.GetFldName(tfld) : asFieldName;
-            return asFieldName + (sumMode_dict.ContainsKey(tfld.SumMode) ? ">" + sumMode_dict[tfld.SumMode] + "<" : "");
+            return asFieldName + (SumModeDict.ContainsKey(tfld.SumMode) ? ">" + SumModeDict[tfld.SumMode] + "<" : "");
         }
         /// <summary>
         /// 取得汇总方式字段名称
@@ -273,7 +273,7 @@ namespace MiviBex.BLL
         /// <param name="sumMode">汇总方式</param>
         public static String GetSumModeName(string asFieldName, int sumMode)
         {
-            return asFieldName + ">" + (sumMode_dict.ContainsKey(sumMode) ? sumMode_dict[sumMode] : "");
+            return asFieldName + ">" + (SumModeDict.ContainsKey(sumMode) ? SumModeDict[sumMode] : "");
         }
 
         /// <summary>

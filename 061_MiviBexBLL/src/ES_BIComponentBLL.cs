@@ -8,7 +8,7 @@ using Newtonsoft.Json;
 
 namespace MiviBex.BLL
 {
-    public class ES_BIComponentBLL
+    public partial class ES_BIComponentBLL
     {
 
         #region 字典

@@ -71,6 +71,12 @@ namespace MiviBex.Web.Tests
             return LoggedIn(out esSesId);
         }
 
+        /// <summary>A client of the site behind the login (see LoggedIn).</summary>
+        public static HttpClient SignedIn(BISite site)
+        {
+            return new WebTests(site).LoggedIn();
+        }
+
         [Fact]
         public void CaptchaIsAnImage()
         {

@@ -152,6 +152,11 @@ create table if not exists ES_BIWaterMark (
     F_LastModifyUserId int,
     F_CreateTime timestamp
 );
+-- The one watermark that the site reads and the administration page saves (F_Id 1); its style as
+-- ES_BIWaterMarkModel.WaterMarkContent holds it.
+insert into ES_BIWaterMark (F_Id, F_Enable, F_WaterMarkContent, F_CreateTime)
+select 1, 1, '{"WaterWord":"","FontFamily":0,"FontStyle":0,"FontSize":16,"Alpha":0.3,"Position":0,"Color":"#808080"}', localtimestamp
+where not exists (select 1 from ES_BIWaterMark where F_Id = 1);
 
 -- The classes of the BI tables (ES_BITableDAL joins them for the name of the data table).
 create table if not exists ES_BITableClass (
@@ -165,7 +170,10 @@ do $$ begin alter table ES_DataTable add column if not exists DsName varchar(50)
 
 -- The columns that MiviBex reads and writes beyond the ES application's tables.
 alter table ES_BITable add column if not exists TabDtType int default 0, add column if not exists ModUserId int,
-    add column if not exists ModUser varchar(100), add column if not exists ModTime timestamp, add column if not exists DelTime timestamp;
+    add column if not exists ModUser varchar(100), add column if not exists ModTime timestamp, add column if not exists DelTime timestamp,
+    add column if not exists IsExist int default 0, add column if not exists ExistTime timestamp, add column if not exists ExistMsg varchar(500);
+do $$ begin alter table ES_BITableReNode add column if not exists PageId int default 0, add column if not exists Padding varchar(1000),
+    add column if not exists Style varchar(1000); exception when undefined_table then null; end $$;
 alter table ES_BITableField add column if not exists OrderType int default 0, add column if not exists NewFldId int;
 alter table ES_BITheme add column if not exists IsSys boolean not null default false;
 alter table ES_DataSource add column if not exists Remark varchar(500);
@@ -200,3 +208,35 @@ create or replace function GetSysId(p_idName int, p_n int) returns int as 'selec
 exception when undefined_function then null; end $$;
 -- ES_TmpClassDAL counts a folder's entries by their object id.
 do $$ begin alter table ES_TmpClass add column if not exists ObjId int; exception when undefined_table then null; end $$;
+-- The BI properties of a data field that ES_BITableFieldDAL reads (B.*) beside the application's
+-- ES_DataField; Id is the field's FldId, which ES_BITableField.FldId names.
+do $$ begin alter table ES_DataField add column if not exists Id int generated always as (FldId) stored,
+    add column if not exists TableId int, add column if not exists Alias varchar(200), add column if not exists Rename varchar(200),
+    add column if not exists DimOrMea int default 0, add column if not exists ReNodeId int default 0, add column if not exists Ref varchar(500),
+    add column if not exists FldType int default 0, add column if not exists DeriveSource varchar(500), add column if not exists ParentFldId int default 0,
+    add column if not exists FldFormat varchar(200), add column if not exists FldLen int, add column if not exists OrderNum int default 0,
+    add column if not exists TrimTail int default 0, add column if not exists TimeFormat varchar(100), add column if not exists Source varchar(500),
+    add column if not exists UpdateUserId int, add column if not exists UpdateUser varchar(100), add column if not exists UpdateTime timestamp,
+    add column if not exists PivotDisplay int default 0, add column if not exists Visible int default 1, add column if not exists PrimaryFld int default 0,
+    add column if not exists DimLevel int default 0, add column if not exists RefDes varchar(500), add column if not exists IsCalculateField int default 0,
+    add column if not exists IsClientSqlField int default 0, add column if not exists IsCustomGroup int default 0, add column if not exists IsSpatialField int default 0;
+exception when undefined_table then null; end $$;
+
+-- The analysis fields as ES_BIAnalyseFldDAL names them: the application's ES_BIAnalyseFld.
+do $$ begin create or replace view T_BI_ANALYSE_FIELD as select * from ES_BIAnalyseFld; exception when undefined_table then null; end $$;
+-- The columns that the DALs of the relations, their groups, the departments and the fill standards read beside the application's.
+do $$ begin
+alter table ES_BITableRelation add column if not exists LAlias varchar(200), add column if not exists ExamType int default 0, add column if not exists RAlias varchar(200);
+alter table ES_BITableReGroup add column if not exists GroupIndex int default 0, add column if not exists IntervalFunc varchar(200), add column if not exists IntervalFuncName varchar(200);
+alter table ES_Dept add column if not exists AdminName varchar(100);
+alter table ES_FillStd add column if not exists Mia int default 0;
+alter table ES_Role add column if not exists CreInTm timestamp generated always as (CreTime) stored,
+    add column if not exists UpdInTm timestamp generated always as (UpdTime) stored;
+exception when undefined_table then null; end $$;
+-- Whether a user is shown the guide of the site and of the designer (ES_BIGuideBLL).
+create table if not exists ES_BIGuide (
+    UserId int primary key,
+    ShowGuide boolean not null default true,
+    ShowDesignGuide boolean not null default true,
+    CreateTime timestamp
+);

@@ -446,6 +446,10 @@ namespace MiviBex.Common
             else if (DBMSType == DBMSTypes.PostgreSQL)
             {
                 // The PostgreSQL family takes the SQL Server text of the DAL as Kingbase's compatible mode does.
+                // A DAL's "insert … ) select @@IDENTITY" is one batch in SQL Server; PostgreSQL needs the select as a statement of its own.
+                sql = Regex.Replace(sql, @"\)\s*select\s+@@IDENTITY", "); select @@IDENTITY", RegexOptions.IgnoreCase);
+                // ES_DataField's column NotNull is a reserved word in PostgreSQL: the schema names it "notnull".
+                sql = Regex.Replace(sql, @"(?<=[,\s])NotNull(?=[,\s])", "\"notnull\"");
                 sql = CLDBCommon.SqlServerDialect.ToPostgreSql(sql);
                 if (sql.Contains("with (nolock)"))
                 {
