@@ -20,9 +20,9 @@ namespace MiviBex.DAL
             int result = 0;
             StringBuilder strSql = new StringBuilder();
             strSql.Append("Insert into ES_BITableReGroup(");
-            strSql.Append("GroupId,TableId,GroupIndex,FilterCond,RuleSpec,Margin");
+            strSql.Append("TableId,GroupIndex,FilterCond,RuleSpec,Margin");
             strSql.Append(") values (");
-            strSql.Append("@GroupId,@TableId,@GroupIndex,@FilterCond,@RuleSpec,@Margin");
+            strSql.Append("@TableId,@GroupIndex,@FilterCond,@RuleSpec,@Margin");
             // The insert does not write IntervalFunc or IntervalFuncName, although Get and GetList
             // read both.
             strSql.Append(") select @@IDENTITY");

@@ -26,9 +26,9 @@ namespace MiviBex.DAL
             int result = 0;
             StringBuilder strSql = new StringBuilder();
             strSql.Append("insert into ES_BITableReNode( ");
-            strSql.Append(" GroupId, TableId, NodeTableId,PageId,NodeId,Margin,Padding,Style)");
+            strSql.Append(" GroupId, TableId, NodeTableId,PageId,Margin,Padding,Style)");
             strSql.Append(" values ( ");
-            strSql.Append(" @GroupId, @TableId, @NodeTableId,@PageId,@NodeId,@Margin,@Padding,@Style)");
+            strSql.Append(" @GroupId, @TableId, @NodeTableId,@PageId,@Margin,@Padding,@Style);select @@IDENTITY");
 
             try
             {

@@ -20,9 +20,9 @@ namespace MiviBex.DAL
             int result = 0;
             StringBuilder strSql = new StringBuilder();
             strSql.Append("Insert into ES_BITableRelation(");
-            strSql.Append("ReId,TableId,LGroupId,LNodeId,ReType,RGroupId,RNodeId");
+            strSql.Append("TableId,LGroupId,LNodeId,ReType,RGroupId,RNodeId");
             strSql.Append(") values (");
-            strSql.Append("@ReId,@TableId,@LGroupId,@LNodeId,@ReType,@RGroupId,@RNodeId");
+            strSql.Append("@TableId,@LGroupId,@LNodeId,@ReType,@RGroupId,@RNodeId");
             // LAlias, ExamType and RAlias are not inserted here, although Get and GetList read
             // them.
             strSql.Append(") select @@IDENTITY");

@@ -19,5 +19,7 @@ namespace MiviBex.Model
         public int Dgn { get; set; }
         public int Analysis { get; set; }
         public int TableId { get; set; }
+        // The row's id (ES_DtDesignAcl.Id); null for a right not stored yet.
+        public int? Acl_ID { get; set; }
     }
 }

@@ -15,15 +15,54 @@ namespace MiviBex.BLL
         public static String Add_ByBatch(List<ES_DtDesignAclModel> listAcl)
         {  
             List<ES_DtDesignAclModel> listAdd = listAcl.Where(theAcl => theAcl.Acl_ID == null).ToList();
-            string fetchStr = BaseHelper.GetSqlValues<ES_DtDesignAclModel>(listAdd);
-            if (!string.IsNullOrEmpty(fetchStr))
+            foreach (ES_DtDesignAclModel acl in listAdd)
             {
-                string fieldNameStr = BaseHelper.SqlField<ES_DtDesignAclModel>();
-                string sql = string.Format(CSql_SERIA.DtDesignAcl_add_all, fieldNameStr, fetchStr);
-                CDAL.ExecuteSql(sql);
+                Add(acl);
             }
            
             return "成功添加";
+        }
+
+        // The rights as ES_DtDesignAclDAL stores them: query (Qry), which analysis needs, and rewrite
+        // (Rewrite), which design needs; an administrator has them all.
+        public static bool IsAdmin(ES_SesLogModel user)
+        {
+            var model = user == null ? null : ES_UserBLL.GetUserById(user.UserId);
+            return model != null && model.IsAdmin == 1;
+        }
+
+        public static bool AclOfAnalysis(int tableId, ES_SesLogModel user)
+        {
+            if (IsAdmin(user)) return true;
+            var acl = Get(new ES_DtDesignAclModel { UserId = user.UserId, TableId = tableId });
+            return acl != null && acl.Qry == 1;
+        }
+
+        public static bool AclOfDgn(int tableId, ES_SesLogModel user)
+        {
+            if (IsAdmin(user)) return true;
+            var acl = Get(new ES_DtDesignAclModel { UserId = user.UserId, TableId = tableId });
+            return acl != null && acl.Rewrite == 1;
+        }
+
+        public static int Add(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.Add(model, ES_ApplicationBLL.GetDBName());
+        }
+
+        public static int Update(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.Update(model, ES_ApplicationBLL.GetDBName());
+        }
+
+        public static ES_DtDesignAclModel Get(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.Get(model, ES_ApplicationBLL.GetDBName());
+        }
+
+        public static List<ES_DtDesignAclModel> GetList(ES_DtDesignAclModel model)
+        {
+            return ES_DtDesignAclDAL.GetList(model, ES_ApplicationBLL.GetDBName());
         }
     }
 }

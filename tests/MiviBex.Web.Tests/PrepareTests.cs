@@ -96,6 +96,31 @@ namespace MiviBex.Web.Tests
             }
         }
 
+        /// <summary>
+        /// Data preparation places the source tables as nodes of a new BI table, each under its own id. (Relating,
+        /// filtering and calculating over the nodes stop at ES_BITableBLL.GenSQLTxt: see the README.)
+        /// </summary>
+        [Fact]
+        public void SourceTablesArePlacedInDataPreparation()
+        {
+            using (var c = WebTests.SignedIn(site))
+            {
+                string p = JObject.Parse(Post(c, "api/PrePare/CreateBITable", "ClassId", "0"))["data"]["tableId"].ToString();
+                try
+                {
+                    var node = JObject.Parse(Post(c, "api/PrePare/AddReNode", "tableId", p, "addTableId", "7511", "margin", "10,10"))["data"]["model"];
+                    Assert.Equal("T_Sale", (string)node["NodeTable"]["TableName"]);
+                    int n2 = (int)JObject.Parse(Post(c, "api/PrePare/AddReNode", "tableId", p, "addTableId", "7512", "margin", "10,200"))["data"]["model"]["NodeId"];
+                    Assert.Equal(n2, site.Sql("select NodeId from " + BISite.AppDb + ".ES_BITableReNode where TableId = " + p + " and NodeTableId = 7512"));
+                    Assert.NotEqual((int)node["NodeId"], n2);
+                }
+                finally
+                {
+                    site.Sql("delete from " + BISite.AppDb + ".ES_BITable where TableId = " + p + "; delete from " + BISite.AppDb + ".ES_BITableReNode where TableId = " + p);
+                }
+            }
+        }
+
         /// <summary>Each page that the menus, links and redirects open renders its view.</summary>
         [Fact]
         public void EachPageRenders()
