@@ -31,7 +31,7 @@ namespace eMkLRuIQjhWFDUkSDO
         [MethodImpl(MethodImplOptions.NoInlining)]
         static DelegateProxyLoader()
         {
-            eEdvgf6XKrmfh1NhoF.eLNmbREKuKZVsxyEUa.voAs70lzC0v8r();
+            LibraryLoader.LibraryLoaderStub.Initialize();
             // The static constructor runs before any BindProxyDelegates call, so this is always
             // set first.
             _manifestModule = typeof(DelegateProxyLoader).Assembly.ManifestModule;
@@ -41,7 +41,7 @@ namespace eMkLRuIQjhWFDUkSDO
         [MethodImpl(MethodImplOptions.NoInlining)]
         public DelegateProxyLoader()
         {
-            eEdvgf6XKrmfh1NhoF.eLNmbREKuKZVsxyEUa.voAs70lzC0v8r();
+            LibraryLoader.LibraryLoaderStub.Initialize();
         }
 
         internal delegate void ObjectCallback(Object o);

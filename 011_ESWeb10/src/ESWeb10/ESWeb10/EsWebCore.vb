@@ -16,6 +16,8 @@ Namespace ESWeb10.ESWeb10
     ''' </summary>
     Partial Public Class EsWebCore
         Public Const cstRegKey As String = "SOFTWARE\Cynoren\ES2016"
+        ''' <summary>The session key under which AfterLogin keeps the login's connInfo.</summary>
+        Public Const m_csInfo_es3State As String = "conn"
         Public Shared Function GetReg(ByVal name As String) As String
             Dim strValue As String = ""
             Try

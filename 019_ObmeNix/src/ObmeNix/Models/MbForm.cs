@@ -1439,7 +1439,7 @@ namespace ObmeNix.Models {
 		/// </summary>
 		/// <param name="theirT">调研数据表对象</param>
 		/// <returns>表单数据表对象</returns>
-		private MbFormTable _GetDataIntoFormTable ( ESWeb10.DataTable theirT, bool atLeast1Row = false ) {
+		private MbFormTable _GetDataIntoFormTable ( GardaLia.DataTable theirT, bool atLeast1Row = false ) {
 			MbFormTable rtnT = new MbFormTable (  );
 			rtnT.LayoutStyle = theirT.style;
 			rtnT.Extension = theirT.extDownward || theirT.extRightward;

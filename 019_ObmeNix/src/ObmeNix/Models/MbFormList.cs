@@ -478,6 +478,72 @@ namespace ObmeNix.Models
             return v;
         }
         /// <summary>
+        /// 取得一頁清單：表單的清單定義下，滿足條件的案例（每頁 PageSize 筆）
+        /// </summary>
+        public bool GetPage(int pageNo = 0, string filter = "")
+        {
+            this._Reset();
+            m_sFilter = filter;
+            IESRecordset rs = null;
+            try
+            {
+                MbFuncInfo f = new MbFuncInfoRepository(m_st).GetFuncInfoByLinkId(m_sRtId, true);
+                ESRtTableRepo tableRepo = new ESRtTableRepo();
+                tableRepo.Connect(m_st);
+                ESRtTables rtts = tableRepo.GetAll(m_sRtId, true, false, false, false);
+                if (f == null || rtts == null)
+                {
+                    this.SetErr("MbFormList.GetPage: " + (rtts == null ? tableRepo.ErrInfo.ErrDescription : m_sRtId), -1);
+                    return false;
+                }
+                MbInventoryList oFormList = new MbInventoryListRepository(m_st, f.LinkType == 1).GetOne(f.FormList, rtts);
+                ESMbCore20 mb = new ESMbCore20(m_st, thisConn.localDBKey);
+                int sysCols = 0;
+                rs = mb.GetRepcases(oFormList, m_st, m_sRtId, rtts, ref pageNo, filter, false, ref sysCols, ref m_iPageCount, ref m_iTotalCount, m_iPageSize);
+                m_iPageNo = pageNo;
+                if (rs == null)
+                {
+                    if (mb.ErrInfo.ErrNumber == 0) return true;
+                    this.SetErr("MbFormList.GetPage: " + mb.ErrInfo.ErrDescription, mb.ErrInfo.ErrNumber);
+                    return false;
+                }
+                // The recordset's system columns, under the names this list's row accessors read.
+                var sys = new Dictionary<string, string> { { "_rcId", "Rc_Id" }, { "_wiId", "Wi_Id" }, { "_upd", "Rc_CanUpdate" },
+                    { "_del", "Rc_CanDelete" }, { "_undo", "Rc_CanUndo" }, { "_canWatchWfProc", "Wi_CanWatchWfProc" } };
+                for (int i = 0; i < rs.fieldCount; i++)
+                {
+                    string name = rs.get_fieldName(i);
+                    if (name != "_rowNum" && !sys.ContainsKey(name) && !m_oDt.Flds.ContainsKey(name))
+                        m_oDt.AddField(name, rs.get_fieldType(i));
+                }
+                for (int row = 0; !rs.eof; row++, rs.MoveNext())
+                {
+                    string desc = "";
+                    for (int i = 0; i < rs.fieldCount; i++)
+                    {
+                        string name = rs.get_fieldName(i);
+                        if (name == "_rowNum") continue;
+                        object v = rs.get_fields(i);
+                        if (sys.ContainsKey(name)) { m_oDt.SetFldValue(sys[name], v, row); continue; }
+                        m_oDt.SetFldValue(name, v, row, true);
+                        if (i < rs.fieldCount - sysCols && v != null && v.ToString() != "")
+                            desc += (desc == "" ? "" : ",") + v;
+                    }
+                    m_oDt.SetFldValue("Rc_Desc", desc, row);
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                this.SetErr(ex);
+                return false;
+            }
+            finally
+            {
+                if (rs != null) rs.Dispose();
+            }
+        }
+        /// <summary>
         /// Reset
         /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
