@@ -180,6 +180,8 @@ public enum CESEnum_BaseType : int {
     // VeltaVia's frmDgn_FldProp.
     text = esBaseTypeString, Finger = esBaseTypeFpTmp,
     xsdDecimal = esBaseTypeNum,
+    String = esBaseTypeString, BPic = esBaseTypePic, BFile = esBaseTypeLink, ftLink = esBaseTypeLink, Doc = esBaseTypeLink, // ObmeNix's spellings
+    cse_PictureType = esBaseTypePic, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -621,6 +623,7 @@ public enum CESEnum_KeyName : int {
     knId = esById,
     // IESWebCore.UserCanNewCase's spelling: the key is the template's id.
     KN_RT = esById,
+    ecKN_Id = esById, // ObmeNix's spelling
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -752,6 +755,7 @@ public enum CESEnum_OrdType : int {
     Cs_Ord_Asc = eOrderByAsc,
     None = eOrderByNone,
     Ord_Modify_Down = eOrderByDesc,
+    cesNone = eOrderByNone, // ObmeNix's spelling
 }
 public enum CESEnum_OuterLinkPara : int {
     loginName = 1,
@@ -864,6 +868,7 @@ public enum CESEnum_SpecialBaseType : int {
     ocr = 66,
     @file = 70,
     files = 71,
+    address = addr, img = pic, twoDBarcode = qrcode, multifile = files, IdCard = ocr, // ObmeNix's spellings
 }
 #endif
 public enum CESEnum_StartType : int {
@@ -1118,6 +1123,7 @@ public enum CESEnum_SysId : int {
     NULL = none,
     // The spellings of MiviBex.BLL.
     ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
+    None = none, // ObmeNix's spelling
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,
@@ -1254,6 +1260,7 @@ public enum CESEnum_TimeFmt : int {
     // BaseBook.15's spelling.
     Format_0 = DateOrTime,
     Format_2 = pureTime,
+    Date = pureDate, Time = pureTime, Default = DateOrTime, // ObmeNix's spellings
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_TimeUnit : int {

@@ -216,6 +216,11 @@ End Class
 '''   2018-11-9
 ''' </summary>
 Public Class DataRequestCalToMb : Implements IClassSendToMb
+    ''' <summary>The keys of an entry of resArrV (a field's result): table, field, value, row, source, style, mia.</summary>
+    Public NotInheritable Class DataSlot
+        Public Const RttId As String = "t", RtfId As String = "f", Val As String = "v", Rn As String = "pos"
+        Public Const Src As String = "src", FldStyle As String = "s", Mia As String = "mia"
+    End Class
     Public resArrV As New ArrayList()    '表达式计算返回值的布尔值 ("10101")
     Public ops As Hashtable      '禁止/可访问 的 按钮，控制(<sn>,<op间逗号分割>)
     Public tables As New ArrayList()

@@ -454,6 +454,7 @@ namespace CommonLib
         DataEncry = kUseTypeIsEncode,
         UserSelect = kUseTypeUnknow,
         kUseTypeOf2dBarcode_Write = kUseTypeIsEncode,
+        Idcard = kUseTypeIsDecode, None = kUseTypeUnknow, // ObmeNix's spellings (an ID card's barcode is read)
     }
 
     /// <summary>

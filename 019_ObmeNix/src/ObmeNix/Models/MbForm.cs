@@ -282,7 +282,7 @@ namespace ObmeNix.Models {
 		/// </summary>
 		/// <param name="wiId">工步待办Id</param>
 		private void _GetTaskInfo ( string wiId ) {
-			db wiRepo = new db (  );
+			cWorkItemRepo wiRepo = new cWorkItemRepo (  );
 			wiRepo.Connect ( thisConn.m_stateForEsCore3,"",""  );
 			cWorkItem wk = wiRepo.GetOne ( wiId );
 			// An unknown work item leaves the task id, name and read-only state as they were.
@@ -1447,7 +1447,7 @@ namespace ObmeNix.Models {
 			rtnT.SetTable ( theirT.id,theirT.title,( theirT.style > 1 ) );
 
 			RtFld fld;
-			foreach ( ESWeb10.DataTable.DataField f in theirT.flds ) {
+			foreach ( GardaLia.DataTable.DataField f in theirT.flds ) {
 				RtFld newFld = new RtFld ( );
 				newFld.RtfId = f.id;
 				newFld.FldName = f.name;
@@ -1510,9 +1510,9 @@ namespace ObmeNix.Models {
 				string fldName = "";
 				for ( int i = 0;i<rw;i++ ) {
 					rri = rtnT.AddRow ( );
-					ESWeb10.DataTable.DataRow row = (ESWeb10.DataTable.DataRow)theirT.rows [ i ];
+					GardaLia.DataTable.DataRow row = (GardaLia.DataTable.DataRow)theirT.rows [ i ];
 					for ( int j = 0;j<row.cells.Count;j++ ) {
-						ESWeb10.DataTable.DataRow.DataCell cell = (ESWeb10.DataTable.DataRow.DataCell)row.cells [ j ];
+						GardaLia.DataTable.DataRow.DataCell cell = (GardaLia.DataTable.DataRow.DataCell)row.cells [ j ];
 						// Style values above 1 are the detail layouts. Their fields are forced to
 						// general input.
 						if ( theirT.style > 1 ) {
@@ -1563,7 +1563,7 @@ namespace ObmeNix.Models {
 			m_oMbFormProp.ManualRules=theirObj.rulesManual;
 
 			MbFormTable formT;
-			foreach ( ESWeb10.DataTable item in theirObj.tables ) {
+			foreach ( GardaLia.DataTable item in theirObj.tables ) {
 				formT = _GetDataIntoFormTable ( item,false );
 				if ( formT != null ) {
 					m_oMbFormData.AddTable ( formT );
@@ -1983,7 +1983,7 @@ namespace ObmeNix.Models {
 				m_oMbFormData.JsonObj.Add ( "resetDt",1 );
 			}
 			IESFormTable nt,ot;
-			foreach ( ESWeb10.DataTable item in tables ) {
+			foreach ( GardaLia.DataTable item in tables ) {
 				nt = _GetDataIntoFormTable ( item,(addRow && item.id==addRowInRttId) );
 				if ( nt != null ) {
 					// When a row is added, the new records are appended to the table already held.

@@ -11,6 +11,9 @@ namespace ObmeNix.Resource
 		private ResourceControl() {
 		}
 
+		/// <summary>The default text of a server message that has no resource.</summary>
+		public const string ServerMsgs = "";
+
         /// <summary>
         /// 提取字符串资源
         /// </summary>
