@@ -868,7 +868,6 @@ public enum CESEnum_SpecialBaseType : int {
     ocr = 66,
     @file = 70,
     files = 71,
-    address = addr, img = pic, twoDBarcode = qrcode, multifile = files, IdCard = ocr, // ObmeNix's spellings
 }
 #endif
 public enum CESEnum_StartType : int {

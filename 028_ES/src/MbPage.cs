@@ -37,4 +37,8 @@ public class MbPage
         get { return _pageOrder; }
         set { _pageOrder = value; }
     }
+
+    /// <summary>The page's ranges and charts, as MbScenarioRepository reads a scenario with its ranges.</summary>
+    public System.Collections.Generic.List<MbRange> Ranges { get; set; } = new System.Collections.Generic.List<MbRange>();
+    public System.Collections.Generic.List<MbChart> Charts { get; set; } = new System.Collections.Generic.List<MbChart>();
 }

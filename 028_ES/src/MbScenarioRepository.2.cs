@@ -104,6 +104,12 @@ public class MbScenarioRepository : BOSet
             { 
                 x.RangeList = new List<MbRange>();
             } 
+            // Each page holds its own ranges and charts (ObmeNix's form and query view models read them from the page).
+            foreach (MbPage p in x.PageList)
+            {
+                p.Ranges = x.RangeList.Where(r => r.PageId == p.PageId).ToList();
+                p.Charts = new MbChartRepository(this.st).GetAll(p.PageId);
+            }
         }
 
         return x;

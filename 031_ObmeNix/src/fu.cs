@@ -239,7 +239,7 @@ public interface IESFormTable {
     RtFld Flds(int index);
     RtFld Flds(string fldName);
     IEnumerable<RtFld> Flds();
-    FldUiProp GetFldUiProp(string fldName, int i);
+    FldUiProp GetFldUiProp(string fldName, int i = 0);
     FldUiProp GetFldUiProp(int rtfId, int i);
     void SetFldUiProp(string fldName, int i, FldUiProp prop);
     void SetFldUiProp(int rtfId, int i, FldUiProp prop);

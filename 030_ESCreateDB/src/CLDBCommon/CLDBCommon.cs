@@ -313,6 +313,7 @@ namespace CLDBCommon
         ESSBT_Link = url,
         ESSBT_None = num,
         ES_CASE_Link = url,
+        address = addr, img = pic, twoDBarcode = qrcode, multifile = files, IdCard = ocr, // ObmeNix's spellings
     }
 
     //基表内部变量操作，表明该变量应该根据什么进行解释

@@ -66,6 +66,12 @@ namespace ObmeNix.Models {
 			m_oMbFormProp.RtId = rtId;//设置rtid，户主修改基础数据
 		}
 		/// <summary>
+		/// 由Controller调用的构造函数：登录的连接与请求的HttpContext
+		/// </summary>
+		public MbForm ( string rtId,ESWeb10.ESWeb10.connInfo conn,HttpContext context ) : this ( rtId,conn.m_stateForEsCore3 ) {
+			_Bind ( conn,context );
+		}
+		/// <summary>
 		/// 由Controller调用的设置公共属性的方法
 		/// </summary>
 		/// <param name="conn">数据库连接参数对象</param>

@@ -32,7 +32,7 @@ namespace ObmeNix.Models
         public bool TriggerAction { get; set; }
         public bool MultiSelList { get; set; }
         public int Dvt { get; set; }
-        public MbList StdList { get; set; }
+        public MbInventoryList StdList { get; set; }
         public bool IsQry { get; set; }
         public string Style { get; set; }
         public string TitleStyle { get; set; }

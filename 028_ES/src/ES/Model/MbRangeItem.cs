@@ -89,6 +89,10 @@ namespace ES.Model
         public string SwitchOpt { get { return switchOpt; } set { switchOpt = value; } }
         public string TAOpt { get { return taOpt; } set { taOpt = value; } }
         public string StyleFactor { get { return styleFactor; } set { styleFactor = value; } }
+        /// <summary>ObmeNix's item settings: a phone number (dialled on the phone), shown expanded, the title's style.</summary>
+        public int Phone { get; set; }
+        public int Expand { get; set; }
+        public string TitleStyle { get; set; }
 
     }
 

@@ -177,6 +177,9 @@ namespace ESBasic.RuleConfigExp
         DetailTabShowFlds,
         DetailTabExpanded,
         DetailTabShowList,
+        // ObmeNix's spellings (the form's and the query's view models).
+        list = MainTabFldExpanded, simple = MainTabFlds, dtsingle = DetailTabShowFlds, dtsingle2 = DetailTabExpanded, dtgrid = DetailTabShowList,
+        集合 = MainTabFldExpanded, 集合2 = MainTabFlds, 明细列表1 = DetailTabShowFlds, 明细列表3 = DetailTabExpanded, 明细行列 = DetailTabShowList,
     }
 
     public enum Enum_RuleFillOp
@@ -268,6 +271,8 @@ namespace ESBasic.RuleConfigExp
         预览 = Readonly,
         单表单新建 = FillRc,
         独立表查询 = Default,
+        // ObmeNix's spellings: a new case, a work item, a query.
+        Case = FillRc, Task = WorkFlow, Query = Default, MbQry = Default,
     }
 
     /// <summary>
