@@ -75,6 +75,9 @@ public class ESUser : BOItem
 
     internal string _pwd { get; set; } = "";
 
+    /// <summary>The password an outer link logs in with: the one set on this object (a user read back has none).</summary>
+    public string GetPwdForOuterLogin() { return _pwdPlain; }
+
     /// <summary>When the password was last changed (PwdDate).</summary>
     public DateTime PwdDate { get; set; }
 

@@ -7,5 +7,6 @@ public enum Enum_Feature
 {
     APPSwitch = 3,
     JYSW = 5,
-    FSThirdPartyApp = 7
+    FSThirdPartyApp = 7,
+    EIS_FS_DING = APPSwitch, EIS_FS_MINI_DING = APPSwitch // ObmeNix's spellings (CESEnum_FeatureType): the WeChat/DingTalk apps
 }

@@ -278,6 +278,40 @@ public class MbFuncInfoRepository : BOSet
 
 
     /// <summary>
+    /// The mobile functions the user may use (ES_v_MbFuncUser: by his or his roles' rights on their templates), in
+    /// ES_MbFunc's order. Returns null on a query error.
+    /// </summary>
+    public List<MbFuncInfo> GetUserFuncList(int userId)
+    {
+        this.ClearErr();
+        cESParams pars = new cESParams();
+        pars.SetInt(0, "UserId", userId);
+        string funcIds = "";
+        using (IESRecordset rows = this.m_oDba.SelectTable("ES_v_MbFuncUser", "FuncId", pars))
+        {
+            if (this.m_oDba.errNumber != 0)
+            {
+                this.m_err.SetError(this.m_oDba.errNumber, this.m_oDba.errDescription);
+                return null;
+            }
+            for (; !rows.eof; rows.MoveNext())
+                Pubfunc.f_appItemToList(rows.get_fieldsText("FuncId"), ref funcIds, ",");
+        }
+        List<MbFuncInfo> list = new List<MbFuncInfo>();
+        if (funcIds == "") return list;
+        ClearValuesAndFilter();
+        MainTable.SetFilterIn("FuncId", funcIds);
+        if (!MainTable.GetList())
+        {
+            SetErr(MainTable.ErrInfo);
+            return null;
+        }
+        for (int i = 0; i < MainTable.RecordNum; i++)
+            list.Add(FillFrom(i));
+        return list;
+    }
+
+    /// <summary>
     /// Returns up to num FuncIds from the user's recent list, ordered by OrdNum and joined with
     /// commas. Returns "" both on a query error (with the error set) and when there are no rows.
     /// </summary>

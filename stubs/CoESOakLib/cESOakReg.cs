@@ -22,5 +22,15 @@ namespace CoESOakLib
         {
             return s1();
         }
+
+        /// <summary>s4 as ObmeNix's login calls it (the session id as text, features and user count out): refuses,
+        /// with no features and no users.</summary>
+        public bool s4(string server, int port, string db, string token, int isLocal, int seat, string sesId,
+                       string clnVersion, out int feature, out int un)
+        {
+            feature = 0;
+            un = 0;
+            return s1();
+        }
     }
 }

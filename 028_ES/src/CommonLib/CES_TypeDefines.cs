@@ -94,6 +94,7 @@ namespace CommonLib
         ldapUser = 3,
         Admin = General,
         eCESEnum_UTypeDomain = DomainUser, eCESEnum_UTypeLDUser = ldapUser,
+        viewer = autoReg, // ObmeNix's spelling: a user registered from WeChat/DingTalk
     }
 
     public struct CESType_SysVar

@@ -56,7 +56,7 @@ namespace ObmeNix.Controllers
 
             // Persists after all fields are applied, even when none changed.
             AppSetting.Current.Save();
-            return Json(new di<bool>(true));
+            return Json(new { success = true });
         }
     }
 }

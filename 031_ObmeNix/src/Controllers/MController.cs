@@ -372,7 +372,7 @@ namespace ObmeNix.Controllers
                 return View("_LoginErrPage",m_err);
             }
             MbFuncs fList = new MbFuncs(conn);
-            if (!fList.GetAll(conn.loginInfo.userId, (int)CESEnum_UserAuthorize.UA_MBINDEX))
+            if (!fList.GetAll(conn.loginInfo.userId))
             {
                 return View("_LoginErrPage",fList.ErrInfo);
             }
@@ -1105,7 +1105,7 @@ namespace ObmeNix.Controllers
                     case 1://退回
                         bool isSend = false;
                         bool isSelect = false;
-                        bool b2 = esm.MarkOpen(rcId, "", isSend, ref isSelect, true);
+                        bool b2 = esm.MarkOpen(rcId, "", ref isSelect, isSend, true);
                         if (!b2)
                         {
                             tb = new { errCode = esm.ErrNumber, errMsg = esm.ErrDescription };
@@ -1113,7 +1113,7 @@ namespace ObmeNix.Controllers
                         else
                         {
                             string msg = "";
-                            if (!esm.RepearWorkItem(wiId, out msg, true))
+                            if (!esm.RepearWorkItem(wiId, ref msg, true))
                             {
                                 tb = new { errCode = esm.ErrNumber, errMsg = esm.ErrDescription };
                             }

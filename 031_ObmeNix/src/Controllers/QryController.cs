@@ -32,7 +32,7 @@ namespace ObmeNix.Controllers
         public string SearchFilter()
         {
             Session["SearchFilter"] = Request.Form["filter"];
-            string s = Newtonsoft.Json.JsonConvert.SerializeObject(new dq<int, string>(0,""));
+            string s = Newtonsoft.Json.JsonConvert.SerializeObject(new { errCode = 0, errMsg = "" });
             return s;
         }
 

@@ -261,7 +261,7 @@ namespace ObmeNix.Models
 
             // The values are serialised in this order: code 0, "ok", the timestamp, a random
             // string of 10 characters, and an empty string. The url argument is not used.
-            object json = new ez<int, string, string, string, string>(0, "ok", sStamp, sRandom, "");
+            object json = new { errcode = 0, appid = "ok", timestamp = sStamp, nonceStr = sRandom, signature = "" };
 
             return JsonConvert.SerializeObject(json);
 

@@ -338,6 +338,7 @@ namespace ESBasic.RuleConfigExp
         eRecAppDesign,
         // EsFuncBook.NewCase's spelling.
         Car = eRecTmpOpen,
+        Qry = eRecQryOpen, // ObmeNix's spelling
     }
 
     public enum Enum_esExpUseFor
