@@ -181,7 +181,7 @@ public enum CESEnum_BaseType : int {
     text = esBaseTypeString, Finger = esBaseTypeFpTmp,
     xsdDecimal = esBaseTypeNum,
     String = esBaseTypeString, BPic = esBaseTypePic, BFile = esBaseTypeLink, ftLink = esBaseTypeLink, Doc = esBaseTypeLink, // ObmeNix's spellings
-    cse_PictureType = esBaseTypePic, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
+    cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -1123,6 +1123,7 @@ public enum CESEnum_SysId : int {
     // The spellings of MiviBex.BLL.
     ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
     None = none, // ObmeNix's spelling
+    cse_Master = none, // ObmeNix's spelling: a query field of no system id
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,

@@ -14,6 +14,12 @@ using System.Security.Cryptography;
 
 public static class Pubfunc
 {
+    /// <summary>Writes the calling function's name to the debug trace (CesDebug).</summary>
+    public static void LogTraceFunc([System.Runtime.CompilerServices.CallerMemberName] string func = "")
+    {
+        ESCore3.Public.CesDebug.Trace(func);
+    }
+
     public const String cstProFileTypeExts = ".prt|.asm|.drw|.frm|.lay|.sec|.dgm|.rep|.mrk|.igs|.des|.stl|.wrl|.set|.vda|.stp|.stl|.obj|.PRT|.ASM|.DRW|.FRM|.LAY|.SEC|.DGM|.REP|.MRK|.IGS|.DES|.STL|.WRL|.SET|.VDA|.STP|.STL|.OBJ";
 
     private const String cstImageFileExts = ".png|.jpg|.jpeg|.bmp|.gif|.tiff|.tga|.exif|.fpx|.ico";

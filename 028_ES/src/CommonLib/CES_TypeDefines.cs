@@ -403,6 +403,7 @@ namespace CommonLib
         viewName = 2,
         tableAlias,
         fldPrefixNone = none,
+        eFpShort = tableAlias, ecFP_NoPrefix = none, // ObmeNix's spellings
     }
 
     // 自动修复数据删除类型

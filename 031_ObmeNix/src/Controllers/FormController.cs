@@ -72,7 +72,7 @@ namespace ObmeNix.Controllers
             {
                 if (st.clientInfo.dingAgentId != 0 && ViewBag.BarcodeSearchForm)
                 {
-                    ViewBag.DingConfig = _GetDingConfigInfo(st.clientInfo.dingAgentId, url);
+                    ViewBag.DingConfig = _GetDingConfigInfo((int)st.clientInfo.dingAgentId, url);
                 }
             }
 
@@ -1716,7 +1716,7 @@ namespace ObmeNix.Controllers
                 {
                     if (needDeviceAccess)
                     {
-                        ViewBag.DingConfig = _GetDingConfigInfo(st.clientInfo.dingAgentId, Request.Url.ToString());
+                        ViewBag.DingConfig = _GetDingConfigInfo((int)st.clientInfo.dingAgentId, Request.Url.ToString());
                     }
                 }
             }

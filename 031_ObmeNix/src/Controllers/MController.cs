@@ -797,7 +797,7 @@ namespace ObmeNix.Controllers
 
             var conn = CurrentConnState();
 
-            int agentId = conn.clientInfo.wxAgentId == 0 ? conn.clientInfo.dingAgentId : conn.clientInfo.wxAgentId;
+            int agentId = (int)(conn.clientInfo.wxAgentId == 0 ? conn.clientInfo.dingAgentId : conn.clientInfo.wxAgentId);
             int fromDingOrWx = 0;
             if(conn.clientInfo.wxAgentId != 0)
             {

@@ -63,7 +63,7 @@ namespace ObmeNix.Controllers
             {
                 if (cesConn.clientInfo.dingAgentId != 0 && ViewBag.enableBarcodeSearch)
                 {
-                    ViewBag.DingConfigInfo = _GetDingConfigInfo(cesConn.clientInfo.dingAgentId,url);
+                    ViewBag.DingConfigInfo = _GetDingConfigInfo((int)cesConn.clientInfo.dingAgentId,url);
                 }
             }
             ViewBag.MyQxCacheKey = ViewBag.QxCacheKey;

@@ -94,7 +94,7 @@ namespace ObmeNix.Models
         {
             get
             {
-                return m_oObject.AgentId;
+                return (int)m_oObject.AgentId;
             }
             set
             {
@@ -304,7 +304,7 @@ namespace ObmeNix.Models
             for (int i = 0; i < list.Count; i++)
             {
                 // Add throws on a repeated agent number, leaving the collection partly filled.
-                Add(list[i].AgentId, new DingApp(m_oConnState, list[i]));//保存子对象到集合中
+                Add((int)list[i].AgentId, new DingApp(m_oConnState, list[i]));//保存子对象到集合中
             }
         }
 

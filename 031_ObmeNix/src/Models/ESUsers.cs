@@ -59,7 +59,7 @@ namespace ObmeNix.Models
 
             // deptId 0 means all users. Any other value filters the repository list by that
             // department id as a string.
-            if (deptId == 0) list = m_oRepository.GetList();
+            if (deptId == 0) list = m_oRepository.GetList("", 0);
             else list = m_oRepository.GetList("", 0, -1, deptId.ToString());
 
             // Login is the dictionary key, so a repeated login in the list makes Add throw. The

@@ -1,0 +1,62 @@
+using System.Configuration;
+
+namespace ObmeNix.Models
+{
+    /// <summary>The to-do list's filter operator and the column names of its user view.</summary>
+    public static class myConst
+    {
+        public const string OP_EQUAL = "=";
+        public const string FLD_USERID_REAL_NAME = "userId";
+        public const string FLD_USERNAME_REAL_NAME = "userName";
+    }
+
+    /// <summary>
+    /// The work item states that the WeChat user's task list words for the phone, and the resource keys of their phone
+    /// wording. The keys are their own names; res holds none of them, so the callers' default words are shown.
+    /// </summary>
+    public static class WxConstDic
+    {
+        public const string wi_state0 = "wi_state0", wi_state1 = "wi_state1", wi_state2 = "wi_state2";
+        public const string wi_state0_mobile = "wi_state0_mobile", wi_state1_mobile = "wi_state1_mobile", wi_state2_mobile = "wi_state2_mobile";
+        public const string wi_state0mobile = "wi_state0mobile", wi_state1mobile = "wi_state1mobile", wi_state2mobile = "wi_state2mobile";
+    }
+
+    /// <summary>The user import's messages.</summary>
+    public static class CESMsg
+    {
+        public const string msg_operationSucceed = "操作成功";
+    }
+
+    /// <summary>The site's temporary upload folder (FormController keeps the uploaded files there).</summary>
+    public static class CSTUploadFilePath
+    {
+        public const string VTempPath = "/FileSpace/_temp/";
+    }
+
+    /// <summary>The site's settings: the WeChat to-do page (appSettings TaskWxWeb, by default the to-do list's action).</summary>
+    public static class App
+    {
+        public static class ConfigInfo
+        {
+            public static string TaskWxWeb { get { return ConfigurationManager.AppSettings["TaskWxWeb"] ?? "M/Todolist"; } }
+        }
+    }
+}
+
+namespace EIC
+{
+    /// <summary>The column name of a field in a query's chart data: F + rtfId, as the core names runtime fields.</summary>
+    public static class SystemInfo
+    {
+        public const string RtfPrefix = "F";
+    }
+}
+
+namespace ESCore3
+{
+    /// <summary>Resource keys of the user assignment's results (their own names; the callers give the default text).</summary>
+    public static class ESConstDic
+    {
+        public const string NoMatchField = "NoMatchField";
+    }
+}
