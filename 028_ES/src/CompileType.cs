@@ -182,6 +182,8 @@ public enum CESEnum_BaseType : int {
     xsdDecimal = esBaseTypeNum,
     String = esBaseTypeString, BPic = esBaseTypePic, BFile = esBaseTypeLink, ftLink = esBaseTypeLink, Doc = esBaseTypeLink, // ObmeNix's spellings
     cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
+    // Another version's base types, which this version stores for no field (an integer, a time, a boolean, the choices).
+    IntBType = 201, TimeBType = 202, BoolBType = 203, 单选 = 204, 多选 = 205,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -394,6 +396,7 @@ public enum CESEnum_ErrType : int {
     Message = Customed, NORMAL = Customed, General = Customed, Custom = Customed, Common = Customed, NoError = Customed,
     ERRTYPE_NOT_SET = Undefined,
     AG = Customed, UNKNOWN = Undefined, // ESSvr3's spellings.
+    索引錯誤 = ProgramErr, // ObmeNix's spelling
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.

@@ -277,6 +277,23 @@ public class MbFuncInfoRepository : BOSet
     }
 
 
+    /// <summary>The mobile functions of an official account (MpId). Returns null on a query error.</summary>
+    public List<MbFuncInfo> GetList(int mpId)
+    {
+        this.ClearErr();
+        ClearValuesAndFilter();
+        MainTable.SetFilter("MpId", mpId);
+        if (!MainTable.GetList())
+        {
+            SetErr(MainTable.ErrInfo);
+            return null;
+        }
+        List<MbFuncInfo> list = new List<MbFuncInfo>();
+        for (int i = 0; i < MainTable.RecordNum; i++)
+            list.Add(FillFrom(i));
+        return list;
+    }
+
     /// <summary>
     /// The mobile functions the user may use (ES_v_MbFuncUser: by his or his roles' rights on their templates), in
     /// ES_MbFunc's order. Returns null on a query error.

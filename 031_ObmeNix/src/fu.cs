@@ -217,7 +217,7 @@ public interface IESFormTable {
     bool MultiRecords { get; }
     int RttId { get; }
     int LayoutStyle { get; set; }
-    void SetTable(int rttId, string name, bool multiRecords);
+    void SetTable(int rttId, string name, bool multiRecords = false);
     void AddField(RtFld f);
     object DftValue(string fldName);
     object DftValue(int rtfId);

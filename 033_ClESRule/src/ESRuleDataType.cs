@@ -33,5 +33,6 @@ namespace ClESRule
         eValueExpr = kDataTypeVar,
         eCompExpr = kDataTypeComplex,
         esRdtSqlExpr = kDataTypeComplex,
+        esrdt_Filter = kDataTypeLogic, esrdt_CustomFld = kDataTypeVar, // ObmeNix's: a filter, a custom field's value
     }
 }

@@ -314,6 +314,10 @@ namespace CLDBCommon
         ESSBT_None = num,
         ES_CASE_Link = url,
         address = addr, img = pic, twoDBarcode = qrcode, multifile = files, IdCard = ocr, // ObmeNix's spellings
+        NotSpecial = ESSBT_None, // ObmeNix's spelling
+        // Another version's special types (an ID card, a knife, a video, booleans and selections), which this version
+        // stores for no field.
+        ciknife = 101, BVideo = 102, cst_TrueFalse = 103, cst_YesNo = 104, cst_Select = 105, cst_MbNo = 106, cst_FreeSelect = 107, cst_FreeNo = 108,
     }
 
     //基表内部变量操作，表明该变量应该根据什么进行解释
@@ -377,6 +381,8 @@ namespace CLDBCommon
         localTab = stdList,
         lookup = stdQry,
         t_Sign = stdSignature,
+        // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
+        SystemVar = stdSysvar, dropdown = stdDropdown, tree = stdTree, list = stdList,
     }
 
     //时间单位

@@ -43,6 +43,19 @@ namespace ObmeNix.Models
     }
 }
 
+namespace ObmeNix.Models
+{
+    /// <summary>A mobile list's kind (MbListRepository.GetOne's type): the form's list, as FormLayoutInfo reads it.</summary>
+    public enum CESEnum_MbListType { Forms = 0 }
+
+    /// <summary>A mobile function's link (MbFuncInfo.LinkType): a template, with its workflow (1 is a query).</summary>
+    public enum CESEnum_LinkType { WorkFlow = 0 }
+
+    /// <summary>A task field's kind in the work item dealer's query, whose column is read through the hidden look-up;
+    /// this version has no button fields.</summary>
+    public enum ESEnum_RtFldType { btnFld = -1 }
+}
+
 namespace EIC
 {
     /// <summary>The column name of a field in a query's chart data: F + rtfId, as the core names runtime fields.</summary>

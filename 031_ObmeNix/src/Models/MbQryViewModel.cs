@@ -223,7 +223,7 @@ namespace ObmeNix.Models
             rtfCtrl.BaseType = preFld.BaseType;
             // Single- and multi-choice fields are locked, so they can only be picked from their
             // source.
-            rtfCtrl.Locked = (preFld.BaseType == CDLBCommon.CESEnum_BaseType.单选 || preFld.BaseType == CDLBCommon.CESEnum_BaseType.多选);
+            rtfCtrl.Locked = (preFld.BaseType == CESEnum_BaseType.单选 || preFld.BaseType == CESEnum_BaseType.多选);
             rtfCtrl.InputDsType = data.GetFldUiProp(preFld.FldName, i).InputDsType;
             rtfCtrl.Value = data.FldValue(preFld.FldName, i);
             rtfCtrl.Source = data.FldSource(preFld.FldName, i);

@@ -378,4 +378,17 @@ namespace ObmeNix.Models
         }
         #endregion
     }
+
+    /// <summary>The WeChat user a test page asks about (019's copy of StateManager holds it).</summary>
+    public class UserInfo
+    {
+        private string openId;
+
+        [System.ComponentModel.DataAnnotations.Required(ErrorMessage = "Please enter the OpenId")]
+        public string OpenId
+        {
+            get { return openId; }
+            set { openId = value; }
+        }
+    }
 }

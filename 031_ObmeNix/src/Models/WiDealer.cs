@@ -195,7 +195,7 @@ namespace ObmeNix.Models
 
                 // Throws if the table or field name from the query is missing in the repository
                 // tables for this rtId.
-                fld.Required = ts[rtName].Fields[fld.FldName].NotNull;
+                fld.Required = ts.Item(rtName).Fields.Item(fld.FldName).NotNull;
 
                 formTable.AddField(fld);
             }

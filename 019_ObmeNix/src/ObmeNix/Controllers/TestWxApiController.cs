@@ -70,7 +70,7 @@ namespace ObmeNix.Controllers
         /// 获取某个用户的信息
         /// </summary>
         [HttpPost]
-        public ActionResult GetUserInfo(UserInfo user)
+        public ActionResult GetUserInfo(ObmeNix.Models.UserInfo user)
         {
             this.ViewBag.captionName = MethodBase.GetCurrentMethod().Name;
             if (!ModelState.IsValid)

@@ -381,7 +381,7 @@ namespace ObmeNix.Models
             // URL.
             text = HttpContext.Current.Server.MapPath("\\Images\\tmp\\");
             ESCasePic eSCasePic = new ESCasePic();
-            ((BOSet1)eSCasePic).Connect(this.m_st, "", "");
+            eSCasePic.Connect(this.m_st, "", "");
             Dictionary<string, string> picsToLocal = eSCasePic.GetPicsToLocal(picNo, text);
             if (picsToLocal.ContainsKey(picNo))
             {

@@ -66,6 +66,7 @@ namespace ESBasic.RuleConfigExp
         // EsFuncBook.OpenLink's spellings.
         HaveAutoIdJoinRtIdToRt_AutoId = eLinkToURL,
         HaveRowAndColToWb = eLinkOptionalRt,
+        FileObj = eLinkToNetDisk, // ObmeNix's spelling: a file object
     }
 
     public enum Enum_ListApplyTo
