@@ -197,6 +197,10 @@ public enum CESEnum_BaseType : int {
     PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
     TChar = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
     Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
+    String = esBaseTypeString, BPic = esBaseTypePic, BFile = esBaseTypeLink, ftLink = esBaseTypeLink, Doc = esBaseTypeLink, // ObmeNix's spellings
+    cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
+    // Another version's base types, which this version stores for no field (an integer, a time, a boolean, the choices).
+    IntBType = 201, TimeBType = 202, BoolBType = 203, 单选 = 204, 多选 = 205,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -413,6 +417,7 @@ public enum CESEnum_ErrType : int {
     Message = Customed, NORMAL = Customed, General = Customed, Custom = Customed, Common = Customed, NoError = Customed,
     ERRTYPE_NOT_SET = Undefined,
     AG = Customed, UNKNOWN = Undefined, // ESSvr3's spellings.
+    索引錯誤 = ProgramErr, // ObmeNix's spelling
 }
 /// <summary>
 /// The levels run from H = 1 to L = 4, so a larger number means a lower correction level.
@@ -648,6 +653,7 @@ public enum CESEnum_KeyName : int {
     KN_RT = esById,
     // VeltaVia's dialogs: by id (the primary key) or by number
     ById = esById, CESKN_Id = esById, ByPrimaryKey = esById, No = esByNo,
+    ecKN_Id = esById, // ObmeNix's spelling
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -785,6 +791,7 @@ public enum CESEnum_OrdType : int {
     Ord_Modify_Down = eOrderByDesc,
     // VeltaVia's dialogs
     eOrdNone = eOrderByNone, esOrder_Asce = eOrderByAsc, esOrder_Desc = eOrderByDesc,
+    cesNone = eOrderByNone, // ObmeNix's spelling
 }
 public enum CESEnum_OuterLinkPara : int {
     loginName = 1,
@@ -1155,6 +1162,8 @@ public enum CESEnum_SysId : int {
     NULL = none,
     // The spellings of MiviBex.BLL.
     ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
+    None = none, // ObmeNix's spelling
+    cse_Master = none, // ObmeNix's spelling: a query field of no system id
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,
@@ -1293,6 +1302,7 @@ public enum CESEnum_TimeFmt : int {
     // BaseBook.15's spelling.
     Format_0 = DateOrTime,
     Format_2 = pureTime,
+    Date = pureDate, Time = pureTime, Default = DateOrTime, // ObmeNix's spellings
 }
 #if DUPLICATE_COPY // CLDBCommon's copy (030's CLDBCommon.cs) is built
 public enum CESEnum_TimeUnit : int {

@@ -217,7 +217,7 @@ public interface IESFormTable {
     bool MultiRecords { get; }
     int RttId { get; }
     int LayoutStyle { get; set; }
-    void SetTable(int rttId, string name, bool multiRecords);
+    void SetTable(int rttId, string name, bool multiRecords = false);
     void AddField(RtFld f);
     object DftValue(string fldName);
     object DftValue(int rtfId);
@@ -239,7 +239,7 @@ public interface IESFormTable {
     RtFld Flds(int index);
     RtFld Flds(string fldName);
     IEnumerable<RtFld> Flds();
-    FldUiProp GetFldUiProp(string fldName, int i);
+    FldUiProp GetFldUiProp(string fldName, int i = 0);
     FldUiProp GetFldUiProp(int rtfId, int i);
     void SetFldUiProp(string fldName, int i, FldUiProp prop);
     void SetFldUiProp(int rtfId, int i, FldUiProp prop);

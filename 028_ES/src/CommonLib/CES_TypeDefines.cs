@@ -94,6 +94,7 @@ namespace CommonLib
         ldapUser = 3,
         Admin = General,
         eCESEnum_UTypeDomain = DomainUser, eCESEnum_UTypeLDUser = ldapUser,
+        viewer = autoReg, // ObmeNix's spelling: a user registered from WeChat/DingTalk
     }
 
     public struct CESType_SysVar
@@ -416,6 +417,7 @@ namespace CommonLib
         viewName = 2,
         tableAlias,
         fldPrefixNone = none,
+        eFpShort = tableAlias, ecFP_NoPrefix = none, // ObmeNix's spellings
     }
 
     // 自动修复数据删除类型
@@ -470,7 +472,8 @@ namespace CommonLib
         kUseTypeOf2dBarcode_Write = kUseTypeIsEncode,
         // the field standard dialog's barcode use (frmDgn_FldStds)
         CESU_2dBarcode = kUseTypeIsEncode,
-}
+        Idcard = kUseTypeIsDecode, None = kUseTypeUnknow, // ObmeNix's spellings (an ID card's barcode is read)
+    }
 
     /// <summary>
     /// Values are explicit and not in calendar order (CesTomorrow is 7 after CesYear 6); look

@@ -313,6 +313,11 @@ namespace CLDBCommon
         ESSBT_Link = url,
         ESSBT_None = num,
         ES_CASE_Link = url,
+        address = addr, img = pic, twoDBarcode = qrcode, multifile = files, IdCard = ocr, // ObmeNix's spellings
+        NotSpecial = ESSBT_None, // ObmeNix's spelling
+        // Another version's special types (an ID card, a knife, a video, booleans and selections), which this version
+        // stores for no field.
+        ciknife = 101, BVideo = 102, cst_TrueFalse = 103, cst_YesNo = 104, cst_Select = 105, cst_MbNo = 106, cst_FreeSelect = 107, cst_FreeNo = 108,
     }
 
     //基表内部变量操作，表明该变量应该根据什么进行解释
@@ -381,7 +386,9 @@ namespace CLDBCommon
         EnumTree = stdTree, EnumList = stdList, EnumInfo = stdInfoCollection, EnumSign = stdSignature,
         // VeltaVia's dictionary and field-standard dialogs' names
         StdType_List = stdList, StdType_Enum = stdDropdown, StdType_2DBarcode = std2dBarcode, StdType_InfoCollection = stdInfoCollection, StdType_Signature = stdSignature, StdType_SeriaNumber = stdAutoId, EsActSignatureStd = stdSignature, EsAutoIdStd = stdAutoId, EsIdStd = stdAutoId, EsCardRdrStd = stdInfoCollection, EsDropDownStd = stdDropdown, EsListStd = stdList, EsUseTypeStd = std2dBarcode, cesCodeStd = stdDropdown, cesTreeStd = stdTree, cesListStd = stdList, cesSignature = stdSignature, cesInfoCollection = stdInfoCollection, cesUnknown = unknown, cCEUnknown = unknown, Undefined = unknown, AutoId = stdAutoId, cstSTTree = stdTree, enumAutoIdGen = stdAutoId,
-}
+        // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
+        SystemVar = stdSysvar, dropdown = stdDropdown, tree = stdTree, list = stdList,
+    }
 
     //时间单位
     public enum CESEnum_TimeUnit

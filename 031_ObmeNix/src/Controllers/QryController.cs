@@ -32,7 +32,7 @@ namespace ObmeNix.Controllers
         public string SearchFilter()
         {
             Session["SearchFilter"] = Request.Form["filter"];
-            string s = Newtonsoft.Json.JsonConvert.SerializeObject(new dq<int, string>(0,""));
+            string s = Newtonsoft.Json.JsonConvert.SerializeObject(new { errCode = 0, errMsg = "" });
             return s;
         }
 
@@ -63,7 +63,7 @@ namespace ObmeNix.Controllers
             {
                 if (cesConn.clientInfo.dingAgentId != 0 && ViewBag.enableBarcodeSearch)
                 {
-                    ViewBag.DingConfigInfo = _GetDingConfigInfo(cesConn.clientInfo.dingAgentId,url);
+                    ViewBag.DingConfigInfo = _GetDingConfigInfo((int)cesConn.clientInfo.dingAgentId,url);
                 }
             }
             ViewBag.MyQxCacheKey = ViewBag.QxCacheKey;

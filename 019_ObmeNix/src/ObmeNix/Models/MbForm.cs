@@ -66,6 +66,12 @@ namespace ObmeNix.Models {
 			m_oMbFormProp.RtId = rtId;//设置rtid，户主修改基础数据
 		}
 		/// <summary>
+		/// 由Controller调用的构造函数：登录的连接与请求的HttpContext
+		/// </summary>
+		public MbForm ( string rtId,ESWeb10.ESWeb10.connInfo conn,HttpContext context ) : this ( rtId,conn.m_stateForEsCore3 ) {
+			_Bind ( conn,context );
+		}
+		/// <summary>
 		/// 由Controller调用的设置公共属性的方法
 		/// </summary>
 		/// <param name="conn">数据库连接参数对象</param>
@@ -282,7 +288,7 @@ namespace ObmeNix.Models {
 		/// </summary>
 		/// <param name="wiId">工步待办Id</param>
 		private void _GetTaskInfo ( string wiId ) {
-			db wiRepo = new db (  );
+			cWorkItemRepo wiRepo = new cWorkItemRepo (  );
 			wiRepo.Connect ( thisConn.m_stateForEsCore3,"",""  );
 			cWorkItem wk = wiRepo.GetOne ( wiId );
 			// An unknown work item leaves the task id, name and read-only state as they were.
@@ -1439,7 +1445,7 @@ namespace ObmeNix.Models {
 		/// </summary>
 		/// <param name="theirT">调研数据表对象</param>
 		/// <returns>表单数据表对象</returns>
-		private MbFormTable _GetDataIntoFormTable ( ESWeb10.DataTable theirT, bool atLeast1Row = false ) {
+		private MbFormTable _GetDataIntoFormTable ( GardaLia.DataTable theirT, bool atLeast1Row = false ) {
 			MbFormTable rtnT = new MbFormTable (  );
 			rtnT.LayoutStyle = theirT.style;
 			rtnT.Extension = theirT.extDownward || theirT.extRightward;
@@ -1447,7 +1453,7 @@ namespace ObmeNix.Models {
 			rtnT.SetTable ( theirT.id,theirT.title,( theirT.style > 1 ) );
 
 			RtFld fld;
-			foreach ( ESWeb10.DataTable.DataField f in theirT.flds ) {
+			foreach ( GardaLia.DataTable.DataField f in theirT.flds ) {
 				RtFld newFld = new RtFld ( );
 				newFld.RtfId = f.id;
 				newFld.FldName = f.name;
@@ -1510,9 +1516,9 @@ namespace ObmeNix.Models {
 				string fldName = "";
 				for ( int i = 0;i<rw;i++ ) {
 					rri = rtnT.AddRow ( );
-					ESWeb10.DataTable.DataRow row = (ESWeb10.DataTable.DataRow)theirT.rows [ i ];
+					GardaLia.DataTable.DataRow row = (GardaLia.DataTable.DataRow)theirT.rows [ i ];
 					for ( int j = 0;j<row.cells.Count;j++ ) {
-						ESWeb10.DataTable.DataRow.DataCell cell = (ESWeb10.DataTable.DataRow.DataCell)row.cells [ j ];
+						GardaLia.DataTable.DataRow.DataCell cell = (GardaLia.DataTable.DataRow.DataCell)row.cells [ j ];
 						// Style values above 1 are the detail layouts. Their fields are forced to
 						// general input.
 						if ( theirT.style > 1 ) {
@@ -1563,7 +1569,7 @@ namespace ObmeNix.Models {
 			m_oMbFormProp.ManualRules=theirObj.rulesManual;
 
 			MbFormTable formT;
-			foreach ( ESWeb10.DataTable item in theirObj.tables ) {
+			foreach ( GardaLia.DataTable item in theirObj.tables ) {
 				formT = _GetDataIntoFormTable ( item,false );
 				if ( formT != null ) {
 					m_oMbFormData.AddTable ( formT );
@@ -1983,7 +1989,7 @@ namespace ObmeNix.Models {
 				m_oMbFormData.JsonObj.Add ( "resetDt",1 );
 			}
 			IESFormTable nt,ot;
-			foreach ( ESWeb10.DataTable item in tables ) {
+			foreach ( GardaLia.DataTable item in tables ) {
 				nt = _GetDataIntoFormTable ( item,(addRow && item.id==addRowInRttId) );
 				if ( nt != null ) {
 					// When a row is added, the new records are appended to the table already held.

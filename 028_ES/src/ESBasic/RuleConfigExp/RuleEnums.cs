@@ -71,6 +71,7 @@ namespace ESBasic.RuleConfigExp
         // the hyperlink dialogs' names (frmDgn_FldHpl, frmDgn_Tables): a URL, a template by column, one of several by row and column, the file store
         eEdCel_ToUrl = eLinkToURL, eEdCel_ToTmp_Column = eLinkToRt, eEdCel_ToTmp_RowCol = eLinkOptionalRt, eEdCel_ToDisc_ForceFillCol = eLinkToNetDisk, TRANS_LINKTYPE_URL = eLinkToURL, TRANS_LINKTYPE_RT = eLinkToRt, TRANS_LINKTYPE_IMGRT = eLinkOptionalRt, TRANS_LINKTYPE_IMGNET = eLinkToNetDisk, NoLink = enolink, RtLink = eLinkToRt, MultyLink = eLinkOptionalRt, OuterLink = eLinkToURL, OuterWebLink = eLinkToURL,
         eXlLinkIsUrl = eLinkToURL,
+        FileObj = eLinkToNetDisk, // ObmeNix's spelling: a file object
     }
 
     public enum Enum_ListApplyTo
@@ -182,6 +183,9 @@ namespace ESBasic.RuleConfigExp
         DetailTabShowFlds,
         DetailTabExpanded,
         DetailTabShowList,
+        // ObmeNix's spellings (the form's and the query's view models).
+        list = MainTabFldExpanded, simple = MainTabFlds, dtsingle = DetailTabShowFlds, dtsingle2 = DetailTabExpanded, dtgrid = DetailTabShowList,
+        集合 = MainTabFldExpanded, 集合2 = MainTabFlds, 明细列表1 = DetailTabShowFlds, 明细列表3 = DetailTabExpanded, 明细行列 = DetailTabShowList,
     }
 
     public enum Enum_RuleFillOp
@@ -275,6 +279,8 @@ namespace ESBasic.RuleConfigExp
         预览 = Readonly,
         单表单新建 = FillRc,
         独立表查询 = Default,
+        // ObmeNix's spellings: a new case, a work item, a query.
+        Case = FillRc, Task = WorkFlow, Query = Default, MbQry = Default,
     }
 
     /// <summary>
@@ -340,6 +346,7 @@ namespace ESBasic.RuleConfigExp
         eRecAppDesign,
         // EsFuncBook.NewCase's spelling.
         Car = eRecTmpOpen,
+        Qry = eRecQryOpen, // ObmeNix's spelling
     }
 
     public enum Enum_esExpUseFor
