@@ -25,9 +25,9 @@ public class cACMgr: BaseDBOperator
         {    
             
 
-            // An id key is used as it is, with no check that the template exists; the rights
-            // lookup then gives all-false flags.
-            if (keyType == CESEnum_KeyName.esById)
+            // An id key (the template's id, esById or esByRt) is used as it is, with no check that the template
+            // exists; the rights lookup then gives all-false flags.
+            if (keyType == CESEnum_KeyName.esById || keyType == CESEnum_KeyName.esByRt)
             {
                 rtId = key;
             }

@@ -27,7 +27,7 @@ namespace EsWeb.Tests
     /// The site in this process behind the licence check, which refuses every login here: the ASP.NET session holds
     /// the connection that BaseApiController._ESWebLogin leaves after the check (the ES session opened as the
     /// server opens one, the user's flags, the edition values the check would hand back, set here, the work folder,
-    /// the local database and the user's options), and each request goes through the site's routes and global
+    /// the local database and the user's options; a mobile login's type, as LoginFromMobile marks it), and each request goes through the site's routes and global
     /// filters (RouteConfig, FilterConfig) to its controller.
     /// </summary>
     public class LoggedIn
@@ -38,7 +38,7 @@ namespace EsWeb.Tests
         public readonly ConnInfo Conn;
         public readonly string Token;
 
-        public LoggedIn(EsDatabase db, ESUser user, int feature = 8)
+        public LoggedIn(EsDatabase db, ESUser user, int feature = 8, CESEnum_LoginType loginType = CESEnum_LoginType.logESWeb)
         {
             lock (s_start)
                 if (!s_started)
@@ -52,7 +52,7 @@ namespace EsWeb.Tests
                     s_started = true;
                 }
             var ses = new CESType_Session { Computer = "127.0.0.1", Ip = "127.0.0.1", Db = EsDatabase.AppDb, UserId = user.Id,
-                LoginType = CESEnum_LoginType.logESWeb, AuthToken = Guid.NewGuid().ToString(), AuthTokenExpire = DateTime.Now.AddHours(2) };
+                LoginType = loginType, AuthToken = Guid.NewGuid().ToString(), AuthTokenExpire = DateTime.Now.AddHours(2) };
             var sessions = new ESSessionRepo();
             sessions.Connect(db.App);
             CESTypeConnState st = db.As(user);
@@ -60,7 +60,7 @@ namespace EsWeb.Tests
             Assert.False(string.IsNullOrEmpty(st.loginInfo.sesId), sessions.ErrDescription);
             st.loginInfo.authToken = ses.AuthToken;
             st.loginInfo.loginOk = true;
-            st.loginInfo.loginType = CESEnum_LoginType.logESWeb;
+            st.loginInfo.loginType = loginType;
             st.clientInfo.computerName = ses.Computer;
             st.clientInfo.ip = ses.Ip;
             st.isWeb = true;

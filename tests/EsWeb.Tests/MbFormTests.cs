@@ -1,0 +1,43 @@
+using CLDBCommon;
+using ES_Tests;
+using Lorsario.Zenvaro.Core;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace EsWeb.Tests
+{
+    /// <summary>
+    /// The mobile form (MbFormController, api/MbForm/…) of a template the user may fill in: opening it passes the rights
+    /// and the mobile function and stops in the core's new case; filling and saving need the open form it doesn't give.
+    /// </summary>
+    [Collection("site")]
+    public class MbFormTests
+    {
+        readonly Site m_site;
+
+        public MbFormTests(Site site)
+        {
+            m_site = site;
+        }
+
+        [Fact]
+        public void OpeningANewFormStopsAtTheCoresHiddenCaseTables()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(u), ref table);
+            m_site.Grant(t, u);
+            // The template published to the mobile app, enabled (the mobile design's function list).
+            var func = new MbFuncInfo { FuncNo = t.No, FuncName = t.Name, LinkType = 1, LinkId = t.RtId, Enable = true };
+            var funcs = new MbFuncInfoRepository(m_site.As(u));
+            Assert.True(funcs.Save(ref func), funcs.ErrDescription);
+            // Logged in from the Android app (MbLogin: LoginFromMobile with the type its user agent gives).
+            var web = new LoggedIn(m_site, u, loginType: CESEnum_LoginType.logAndroid);
+            JObject r = web.Get("api/MbForm/NewForm?rtId=" + t.RtId);
+            Assert.True((int?)r["ret"] != 0, r.ToString());
+            // cESM.CaseNew reads the case's work tables under names the code leaves empty (issue 4): "table ''".
+            Assert.Contains("cESM.CaseNew", (string)r["msg"]);
+            Assert.Contains("table ''", (string)r["msg"]);
+        }
+    }
+}
