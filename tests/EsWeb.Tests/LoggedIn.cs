@@ -36,7 +36,8 @@ namespace EsWeb.Tests
         static bool s_started;
         readonly HttpSessionStateContainer m_session;
         public readonly ConnInfo Conn;
-        public readonly string Token;
+        /// <summary>The estoken header each request carries (the login's JWT of this session).</summary>
+        public string Token;
 
         public LoggedIn(EsDatabase db, ESUser user, int feature = 8, CESEnum_LoginType loginType = CESEnum_LoginType.logESWeb)
         {

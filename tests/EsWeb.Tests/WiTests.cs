@@ -40,5 +40,17 @@ namespace EsWeb.Tests
             Assert.DoesNotContain(wiId, LoggedIn.Ok(web.Get("api/Wi/GetTodo")).ToString());
             Assert.Contains(wiId, LoggedIn.Ok(web.Get("api/Wi/GetDone")).ToString());
         }
+
+        /// <summary>JwtAuthAttribute: a request whose token names another session than the ASP.NET session's is refused.</summary>
+        [Fact]
+        public void ARequestWithAnotherSessionsTokenIsRefused()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            var web = new LoggedIn(m_site, u);
+            web.Token = JwtHelper.CreateToken(new EsWeb.Models.JwtUser { jti = u.Id, ses = "0" });
+            var r = web.Send("GET", "api/Wi/GetTodo");
+            Assert.Equal(403, r.Status);
+            Assert.Equal(-2403, (int)r.Json()["ret"]);
+        }
     }
 }
