@@ -19,7 +19,8 @@ namespace EsWeb.Tests
         [Fact]
         public void AnAdministratorSavesADepartmentAUserInItAndARoleAndFindsThemLogged()
         {
-            var web = new LoggedIn(m_site, m_site.NewUserInRole("Pw-12345", "Administrators"));
+            ESUser admin = m_site.NewUserInRole("Pw-12345", "Administrators");
+            var web = new LoggedIn(m_site, admin);
             string dept = m_site.Unique("Sales");
             int deptId = (int)LoggedIn.Ok(web.Post("api/SysManage/SaveDept", new { Name = dept, No = dept, SuperId = 1, IsOuter = false, IsOrg = false }))["Id"];
             JToken depts = LoggedIn.Ok(web.Get("api/SysManage/GetDepts?pId=1"))["depts"];
@@ -35,7 +36,7 @@ namespace EsWeb.Tests
             Assert.NotNull(m_site.Scalar("select RoleId from ES_Role where RoleName = '" + role + "'"));
 
             JToken log = LoggedIn.Ok(web.Get("api/SysManage/GetLogList?pageId=1&pageSize=100&search=&dateType=today&sort=&order=0&logType=0"));
-            Assert.True((int)log["total"] > 0, log.ToString());
+            Assert.Contains(log["list"], l => (string)l["UserName"] == admin.Name);
         }
 
         /// <summary>A user who is no administrator is refused the administration (AuthAttribute's roles).</summary>
