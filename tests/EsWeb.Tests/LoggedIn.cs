@@ -27,8 +27,8 @@ namespace EsWeb.Tests
     /// The site in this process behind the licence check, which refuses every login here: the ASP.NET session holds
     /// the connection that BaseApiController._ESWebLogin leaves after the check (the ES session opened as the
     /// server opens one, the user's flags, the edition values the check would hand back, set here, the work folder,
-    /// the local database and the user's options; a mobile login's type, as LoginFromMobile marks it), and each request goes through the site's routes and global
-    /// filters (RouteConfig, FilterConfig) to its controller.
+    /// the local database and the user's options; a mobile login's type, as LoginFromMobile marks it), and each
+    /// request goes through the site's routes and global filters (RouteConfig, FilterConfig) to its controller.
     /// </summary>
     public class LoggedIn
     {
