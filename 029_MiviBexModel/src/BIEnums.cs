@@ -62,7 +62,8 @@ namespace MiviBex.Model
     /// <summary>Fast calculations of an analyse field; the growth ones stand between FastGrass and Market.</summary>
     public enum BIComponentFunc { None = 0, FastGrass = 1, Grow = 2, GrowRate = 3, Market = 4 }
 
-    public enum ES_BIAnalyseDrillType { DrillDownSameFld = 1, DrillDownSameEn = 2, DrillJump = 3 }
+    /// <summary>Drill types of ES_BIAnalyseDrill.Type that keep their field: 2 a code cut by CodeRange (GenSQLTxt), 3 a map's dimension; 1, 4 and 5 step through DrillFldList.</summary>
+    public enum ES_BIAnalyseDrillType { DrillDownSameFld = 2, DrillDownSameEn = 3 }
 
     /// <summary>Relation types of ES_BITableRelation.ReType.</summary>
     public enum ERelationType { LEFT = 0, INNER = 1, RIGHT = 2, FULL = 3, UNION_LEFT = 4 }

@@ -98,6 +98,11 @@ namespace MiviBex.BLL
                         mdl.AnalyseFilter = ES_BIAnalyseFilterBLL.Get(new ES_BIAnalyseFilterModel() { CId = model.CId });
 
                         mdl.AnalyseDrillList = ES_BIAnalyseDrillBLL.GetList(new ES_BIAnalyseDrillModel() { CId = model.CId });
+                        foreach (var drill in mdl.AnalyseDrillList)//下钻层级字段
+                        {
+                            drill.DrillFldList.AddRange(new[] { drill.Level1TableFldId, drill.Level2TableFldId, drill.Level3TableFldId, drill.Level4TableFldId }
+                                .Select(id => mdl.Table.FieldList.FirstOrDefault(f => f.TableFldId == id)).Where(f => f != null));
+                        }
                         if (mdl.Type == 3)
                         {
                             ES_BIAnalyseDrillBLL.SyncDrill(mdl);

@@ -245,7 +245,7 @@ namespace MiviBex.BLL
                 if (ruleSpec.Count > 0)
                 {
                     // Rules each start with " and ", so they are concatenated with nothing between
-                    // them and appended to an existing WHERE clause.
+                    // them; the first " and " is dropped, as GenSQLTxt joins the filter to its condition.
                     string rule = ruleSpec.Aggregate((m, n) => m + n);
                     string filters = filterCond.Aggregate((m, n) => m + "," + n);
                     component.DrillFilter.Add(new ES_BIAnalyseFilterModel()
@@ -253,7 +253,7 @@ namespace MiviBex.BLL
                         CId = component.CId,
                         Title = component.Title,
                         FilterCond = filters,
-                        RuleSpec = rule
+                        RuleSpec = rule.StartsWith(" and ") ? rule.Substring(5) : rule
                     });
                 }
 

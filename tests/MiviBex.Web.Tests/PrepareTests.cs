@@ -78,6 +78,23 @@ namespace MiviBex.Web.Tests
             }
         }
 
+        /// <summary>A drill on a region's bar narrows the chart to that region and steps to the drill's next level.</summary>
+        [Fact]
+        public void ChartDrillsDownToTheNextLevel()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; delete from ES_BIAnalyseDrill where CId = 7534; delete from ES_BIAnalyseFld where CId = 7534; delete from ES_BIComponent where CId = 7534;" +
+                "insert into ES_BIComponent (CId, TableId, ObjId, Title, Type, ChartType) values (7534, 7512, 7531, 'Managers', 2, 4);" +
+                "insert into ES_BIAnalyseDrill (DrillId, CId, Name, Type, Level1TableFldId, Level2TableFldId) values (7535, 7534, 'Region', 1, 75121, 75122);");
+            using (var c = WebTests.SignedIn(site))
+            {
+                string component = "{\"ChartType\":4,\"Title\":\"Managers\",\"TableId\":7512,\"AnalyseFldList\":[{\"CId\":7534,\"TableFldId\":75121,\"Axis\":1,\"DrillId\":7535,\"Status\":1}]}";
+                Assert.Equal(HttpStatusCode.OK, c.PostAsync("Analysis/LoadCLayOut", new FormUrlEncodedContent(new Dictionary<string, string> { { "cid", "7534" }, { "Component", component } })).Result.StatusCode);
+                string chart = c.GetStringAsync("Analysis/LoadCEChart?cid=7534&drillData=" + Uri.EscapeDataString("{\"DrillId\":7535,\"Level\":1,\"DrillParams\":[{\"TFid\":75121,\"TFName\":\"Region\",\"TFValue\":\"North\"}]}")).Result;
+                Assert.Contains("Ann", chart);
+                Assert.DoesNotContain("Bob", chart);
+            }
+        }
+
         [Fact]
         public void BoardIsExportedToPdfWithItsWatermark()
         {

@@ -209,7 +209,8 @@ exception when undefined_function then null; end $$;
 -- ES_TmpClassDAL counts a folder's entries by their object id.
 do $$ begin alter table ES_TmpClass add column if not exists ObjId int; exception when undefined_table then null; end $$;
 -- The BI properties of a data field that ES_BITableFieldDAL reads (B.*) beside the application's
--- ES_DataField; Id is the field's FldId, which ES_BITableField.FldId names.
+-- ES_DataField; Id is the field's FldId, which ES_BITableField.FldId names; FldCode, the code a drill names the
+-- field by, is its name.
 do $$ begin alter table ES_DataField add column if not exists Id int generated always as (FldId) stored,
     add column if not exists TableId int, add column if not exists Alias varchar(200), add column if not exists Rename varchar(200),
     add column if not exists DimOrMea int default 0, add column if not exists ReNodeId int default 0, add column if not exists Ref varchar(500),
@@ -219,7 +220,8 @@ do $$ begin alter table ES_DataField add column if not exists Id int generated a
     add column if not exists UpdateUserId int, add column if not exists UpdateUser varchar(100), add column if not exists UpdateTime timestamp,
     add column if not exists PivotDisplay int default 0, add column if not exists Visible int default 1, add column if not exists PrimaryFld int default 0,
     add column if not exists DimLevel int default 0, add column if not exists RefDes varchar(500), add column if not exists IsCalculateField int default 0,
-    add column if not exists IsClientSqlField int default 0, add column if not exists IsCustomGroup int default 0, add column if not exists IsSpatialField int default 0;
+    add column if not exists IsClientSqlField int default 0, add column if not exists IsCustomGroup int default 0, add column if not exists IsSpatialField int default 0,
+    add column if not exists FldCode varchar(100) generated always as (FldName) stored;
 exception when undefined_table then null; end $$;
 
 -- The analysis fields as ES_BIAnalyseFldDAL names them: the application's ES_BIAnalyseFld.
