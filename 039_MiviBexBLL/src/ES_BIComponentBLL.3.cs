@@ -153,7 +153,7 @@ namespace MiviBex.BLL
             {
                 List<ES_BIAnalyseFldModel> AnalyseFld = component.AnalyseFldList;
                 if(component.ChartType != 2){
-                  AnalyseFld = component.AnalyseFldList.Where(r1 => r1.Axis != 3).OrderBy(item => item.Axis).ToList();
+                  AnalyseFld = component.AnalyseFldList.OrderBy(item => item.Axis).ToList();
                 }
                 
                 foreach (ES_BIAnalyseFldModel fld in AnalyseFld)
@@ -447,7 +447,7 @@ namespace MiviBex.BLL
                 IOrderedEnumerable<ES_BIAnalyseFldModel> AnalyseFlds = component.AnalyseFldList.OrderBy(item => item.AFId);
                 if (component.ChartType != 2)
                 {
-                    AnalyseFlds = AnalyseFlds.Where(r1 => r1.Axis != 3).OrderBy(item => item.Axis);
+                    AnalyseFlds = AnalyseFlds.OrderBy(item => item.Axis);
                 }
                 foreach (ES_BIAnalyseFldModel fld in AnalyseFlds)
                 {
