@@ -20,7 +20,8 @@ Namespace Global.ESEventProvider
             Public Const ESKey As String = "?"
         End Class
 
-        ''' <summary>The marks in the sensitive-field SQL templates: the local table, the key and the values (${_mv_N_}).</summary>
+        ''' <summary>The marks in XlCaseBook's sensitive-field SQL templates: the local table (${_mt_tb}) and the key (${_ka});
+        ''' ESValue begins a value's mark.</summary>
         Public NotInheritable Class NewSignString
             Public Const ESMainValueExp As String = "${_mt_tb}"
             Public Const ESKey As String = "${_ka}"
