@@ -190,7 +190,7 @@ public enum CESEnum_BaseType : int {
     image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
     ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
     PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
-    TChar = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
+    TChar = esBaseTypeString, TVarcharArr = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
     Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
 }
 public enum CESEnum_CAXDataType : int {
