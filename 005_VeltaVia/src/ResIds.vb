@@ -533,3 +533,45 @@ Public Enum ResLangId
     LI_USER_NOT_HAVE_TABLE_AUTH
     TOP_TIP
 End Enum
+
+''' <summary>Ids into VeltaVia's string table (the case book's messages and its SQL templates).</summary>
+Public NotInheritable Class ESMSG
+    Public Const MSG_NotExistPicInTab As String = "ESMSG.MSG_NotExistPicInTab"
+    Public Const MSG_TmpValidateFalse As String = "ESMSG.MSG_TmpValidateFalse"
+    Public Const gc_DelExistPicSqlTemplate As String = "ESMSG.gc_DelExistPicSqlTemplate"
+    Public Const gc_PreFixRTFlag As String = "ESMSG.gc_PreFixRTFlag"
+    Public Const gc_PreFixTableTemp As String = "ESMSG.gc_PreFixTableTemp"
+    Public Const gc_SelExistPicSqlTemplate As String = "ESMSG.gc_SelExistPicSqlTemplate"
+End Class
+
+''' <summary>Ids into VeltaVia's string table (the case book's prompts).</summary>
+Public NotInheritable Class Pub
+    Public Const CLI00564 As String = "Pub.CLI00564"
+    Public Const CLI00565 As String = "Pub.CLI00565"
+    Public Const CLI00566 As String = "Pub.CLI00566"
+    Public Const CLI00570 As String = "Pub.CLI00570"
+    Public Const CLI00572 As String = "Pub.CLI00572"
+    Public Const CLI00573 As String = "Pub.CLI00573"
+End Class
+
+''' <summary>Ids into VeltaVia's string table (the facade's messages).</summary>
+Public NotInheritable Class SREnum_VeltaVia
+    Public Const CaseNotByCurOperator As String = "SREnum_VeltaVia.CaseNotByCurOperator"
+    Public Const QueryIfShutdown As String = "SREnum_VeltaVia.QueryIfShutdown"
+    Public Const errFailToSave As String = "SREnum_VeltaVia.errFailToSave"
+    Public Const msgSavingCase As String = "SREnum_VeltaVia.msgSavingCase"
+End Class
+
+''' <summary>The facade's texts by their keys, from this library's resources.</summary>
+Public NotInheritable Class ResString
+    Public Shared Function GetResString(key As String) As String
+        Return ResourceControl.LoadResString(key)
+    End Function
+End Class
+
+Public Module ProcIds
+    ''' <summary>Where an error happened, by the procedure's number.</summary>
+    Public Function ErrMapProc(procId As Integer) As String
+        Return CStr(procId)
+    End Function
+End Module
