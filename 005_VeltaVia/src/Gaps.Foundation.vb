@@ -272,3 +272,28 @@ Friend NotInheritable Class CESResxCompatibility
         ExecutePageCol
     End Enum
 End Class
+
+''' <summary>The case book's quotes and list separators, as its SQL and the lists it reads and writes show them.</summary>
+Friend Module CaseBookConst
+    ''' <summary>An SQL string literal's quote (the values are written with their quotes doubled).</summary>
+    Friend Const quotedStr As String = "'"
+    Friend Const cstrQuote As String = "'"
+    Friend Const cstrQuoteSingle As String = "'"
+    ''' <summary>A list of sheet or operation ids ("3,7"); cstrAll stands for every sheet.</summary>
+    Friend Const cstrDot As String = ","
+    Friend Const cstrAll As String = ConstMark.Mark_AllSheetsAreLocked
+    ''' <summary>The tables and their changed fields, "table.fld1,fld2|table2.fld3" (CreAutoIdByBindChg splits so).</summary>
+    Friend Const CURSTEP_SEP As String = "|"
+    Friend Const CType_SEP As String = "."
+    ''' <summary>The rows a query inserts, "start:count" items comma-joined, as the core's rule agent writes them.</summary>
+    Friend Const g_csFS As String = ","
+    Friend Const g_csESPrime As String = ":"
+    ''' <summary>The columns of a default value list.</summary>
+    Friend Const g_csESDot As String = ","
+End Module
+
+''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
+''' protection).</summary>
+Friend NotInheritable Class ConstMark
+    Friend Const Mark_AllSheetsAreLocked As String = ":0"
+End Class
