@@ -290,6 +290,12 @@ Friend Module CaseBookConst
     Friend Const g_csESPrime As String = ":"
     ''' <summary>The columns of a default value list.</summary>
     Friend Const g_csESDot As String = ","
+    ''' <summary>The changed fields handed from the last book to the new one: "table=fldA,fldB;table2=fld1" (CVbaPub's
+    ''' TransData reads them so).</summary>
+    Friend Const g_sPars As String = ";"
+    Friend Const g_sPar As String = "="
+    Friend Const c_hashSprtr_OutTab As String = g_sPars
+    Friend Const c_hashSprtr_TabFld As String = g_sPar
 End Module
 
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
