@@ -296,6 +296,10 @@ Friend Module CaseBookConst
     Friend Const g_sPar As String = "="
     Friend Const c_hashSprtr_OutTab As String = g_sPars
     Friend Const c_hashSprtr_TabFld As String = g_sPar
+    ''' <summary>The fields that make their auto numbers and barcodes before a save: "table:fields;table2:fields", as
+    ''' the core's cESM.CreBarcode reads them.</summary>
+    Friend Const es_SymbolO As String = ";"
+    Friend Const es_SymbolS As String = ":"
 End Module
 
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
