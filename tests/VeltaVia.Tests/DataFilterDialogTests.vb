@@ -30,4 +30,34 @@ Public Class DataFilterDialogTests
         Assert.Equal("not yet delivered", saved.FilterDesc)
         Assert.Equal(1, saved.DataType)
     End Sub
+
+    ''' <summary>A condition made in the filter's conditions (uo_DataFilter on the template's tables, as frmDat_DataFilter
+    ''' joins it): it comes out as the core's filter XML, which the template's tables resolve to their real names.</summary>
+    <Fact>
+    Public Sub ConditionBecomesTheCoresFilter()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        Dim fld As ESRtField = tables.Item(table.Name).Fields.Item("Item")
+        fld.IsFindFld = True
+
+        Dim conditions As New uo_DataFilter()
+        conditions.Init(DataFilterFunc.FilterTablesToXml(tables))
+        conditions.AddFlds(tables.Item(table.Name).Id & "." & fld.Id)
+        conditions.grd.Rows(0).Cells(2).Value = "Bolt"
+        Dim filter As String = "", desc As String = ""
+        Assert.True(conditions.MakeFilter("And", filter, desc))
+        Assert.Equal(table.Name & ".Item = Bolt", desc)
+
+        Dim resolved As New Xml.XmlDocument()
+        resolved.LoadXml(tables.ReplaceFilterFlds(filter))
+        Dim cond As Xml.XmlElement = CType(resolved.DocumentElement.SelectSingleNode("cond"), Xml.XmlElement)
+        Assert.Equal("and", resolved.DocumentElement.GetAttribute("op"))
+        Assert.Equal(fld.RealName, cond.GetAttribute("rtfName"))
+        Assert.Equal("=", cond.GetAttribute("op1"))
+        Assert.Equal("Bolt", cond.GetAttribute("v1"))
+    End Sub
 End Class
