@@ -185,6 +185,13 @@ public enum CESEnum_BaseType : int {
     CES_RLFBase = esBaseTypeLink, CES_BlobBase = esBaseTypePic,
     // VeltaVia's table, field and rule dialogs' names
     enumDateTime = esBaseTypeDate, enumDouble = esBaseTypeNum, enumLong = esBaseTypeNum, enumString = esBaseTypeString, esbt_Currency = esBaseTypeNum, esbt_Date = esBaseTypeDate, esbt_Integer = esBaseTypeNum, dtDate = esBaseTypeDate, dtDecimal = esBaseTypeNum, dtInteger = esBaseTypeNum, dtMoney = esBaseTypeNum, dtString = esBaseTypeString, DateType = esBaseTypeDate, TextType = esBaseTypeNText, FormatText = esBaseTypeNText, ESEnum_BaseType_Date = esBaseTypeDate, ESEnum_BaseType_Number = esBaseTypeNum, eBhString = esBaseTypeString, Picture = esBaseTypePic, cCEPIC = esBaseTypePic,
+    // The other names of VeltaVia's case book and facade: files and links, pictures, long text, fingerprints.
+    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink,
+    image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
+    ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
+    PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
+    TChar = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
+    Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,

@@ -67,6 +67,7 @@ namespace ESBasic.RuleConfigExp
         NotLink = enolink,
         // the hyperlink dialogs' names (frmDgn_FldHpl, frmDgn_Tables): a URL, a template by column, one of several by row and column, the file store
         eEdCel_ToUrl = eLinkToURL, eEdCel_ToTmp_Column = eLinkToRt, eEdCel_ToTmp_RowCol = eLinkOptionalRt, eEdCel_ToDisc_ForceFillCol = eLinkToNetDisk, TRANS_LINKTYPE_URL = eLinkToURL, TRANS_LINKTYPE_RT = eLinkToRt, TRANS_LINKTYPE_IMGRT = eLinkOptionalRt, TRANS_LINKTYPE_IMGNET = eLinkToNetDisk, NoLink = enolink, RtLink = eLinkToRt, MultyLink = eLinkOptionalRt, OuterLink = eLinkToURL, OuterWebLink = eLinkToURL,
+        eXlLinkIsUrl = eLinkToURL,
 }
 
     public enum Enum_ListApplyTo
