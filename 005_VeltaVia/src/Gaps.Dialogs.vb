@@ -148,3 +148,8 @@ End Module
 Friend Module ViewDesignerConst
     Friend Const g_iBaseCtlResMin As Integer = 37000
 End Module
+
+''' <summary>The date format the case-save dialog shows the day in (frmRun_CaseSave).</summary>
+Friend Module DateFormatConst
+    Friend Const g_ESDateTimeFormat_System As String = "yyyy-MM-dd"
+End Module

@@ -67,7 +67,7 @@ Friend Class frmRun_CaseSave
 			' i_pos 8 and strPath "C:\docs\".
 			i_pos = InStrRev(txtFileName.Text, "\")
 			If i_pos > 1 Then
-				strPath = Left(txtFileName.Text, i_pos)
+				strPath = Strings.Left(txtFileName.Text, i_pos)
 				SettingXmlHelper.SetDftPath(CESEnum_pathType.SaveRep2Local, strPath)
 			End If
 		End If
