@@ -153,3 +153,28 @@ End Module
 Friend Module DateFormatConst
     Friend Const g_ESDateTimeFormat_System As String = "yyyy-MM-dd"
 End Module
+
+''' <summary>The workflow task dialog's names (frmDgn_wfTask): the separators of its field lists ("table.field" entries,
+''' comma-separated, and the fields' ids), the mark after a notice that is on, the relations of a task's actors to the
+''' sender (its check boxes 0 to 3), and the units of a deadline as its list orders them (as the core's wftimeUnit).</summary>
+Friend Module WfTaskConst
+    Friend Const SPLIT_MARK As String = "."
+    Friend Const SPLIT_MARK1 As String = ","
+    Friend Const SPLIT_MARK2 As String = ","
+    Friend Const g_strChecked As String = " √"
+
+    Friend Enum egRelation
+        SameDept = 0
+        UpDept = 1
+        DownDept = 2
+        SameProc = 3
+    End Enum
+
+    Friend Enum wfDunUnit
+        Minute = CESEnum_wftimeUnit.tuMinute
+        Hour = CESEnum_wftimeUnit.tuHour
+        Day = CESEnum_wftimeUnit.tuDay
+        Week = CESEnum_wftimeUnit.tuWeek
+        Month = CESEnum_wftimeUnit.tuMonth
+    End Enum
+End Module

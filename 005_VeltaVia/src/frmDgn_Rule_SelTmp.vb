@@ -225,7 +225,7 @@ ErrHandler:
 
     Private Sub tv_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tv.AfterSelect
         ' The node key minus its first character is used as the class filter.
-        ShowTmp(Right(e.Node.Name, Len(e.Node.Name) - 1))
+        ShowTmp(Strings.Right(e.Node.Name, Len(e.Node.Name) - 1))
     End Sub
 
     Private Sub ShowTmp(Optional ByVal className As String = "")

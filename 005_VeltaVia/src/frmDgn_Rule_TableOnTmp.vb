@@ -97,7 +97,7 @@ Friend Class frmDgn_Rule_TableOnTmp
                     ' with RtName "Sales" gives Right(13 chars, 7) = "[Sales]", so the name kept
                     ' is the first 6 chars, "Orders". Option Compare Text makes the match
                     ' case-insensitive.
-                    If Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
+                    If Strings.Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
                         sTmp = Mid(.Name, 1, Len(.Name) - (Len(.RtName) + 2))
                     Else
                         sTmp = .Name
@@ -373,7 +373,7 @@ ErrHandle:
                 With m_oTabs.Item(i)
                     If .Style <> CESEnum_TabStyle.ESTab_Chart Then
                         grd.RowCount = grd.RowCount + 1
-                        If Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
+                        If Strings.Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
                             sDtName = Mid(.Name, 1, Len(.Name) - (Len(.RtName) + 2))
                         Else
                             sDtName = .Name
@@ -389,7 +389,7 @@ ErrHandle:
                 With m_oTabs.Item(i)
                     If InStr(sRtIds, .RtId, CompareMethod.Text) > 0 And .Style <> CESEnum_TabStyle.ESTab_Chart Then
                         grd.RowCount = grd.RowCount + 1
-                        If Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
+                        If Strings.Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
                             sDtName = Mid(.Name, 1, Len(.Name) - (Len(.RtName) + 2))
                         Else
                             sDtName = .Name
@@ -405,7 +405,7 @@ ErrHandle:
                 With m_oTabs.Item(iRow)
                     If .RtId = Mid(e.Node.Name, 2) And .Style <> CESEnum_TabStyle.ESTab_Chart Then
                         grd.RowCount = grd.RowCount + 1
-                        If Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
+                        If Strings.Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
                             sDtName = Mid(.Name, 1, Len(.Name) - (Len(.RtName) + 2))
                         Else
                             sDtName = .Name

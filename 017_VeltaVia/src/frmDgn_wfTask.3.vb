@@ -374,7 +374,7 @@ Partial Friend Class frmDgn_wfTask
 		iPos = txtSavePrompt.SelectionStart
 		' The text goes in at the caret and does not replace any selection. For "abcd" with the
 		' caret at 2 and "X" chosen, the result is "abXcd".
-		txtSavePrompt.Text = Left(txtSavePrompt.Text, iPos) & sVarText & Mid(txtSavePrompt.Text, iPos + 1)
+		txtSavePrompt.Text = Strings.Left(txtSavePrompt.Text, iPos) & sVarText & Mid(txtSavePrompt.Text, iPos + 1)
 		
 		frmSysVar = Nothing
 	End Sub
