@@ -178,3 +178,37 @@ Friend Module WfTaskConst
         Month = CESEnum_wftimeUnit.tuMonth
     End Enum
 End Module
+
+''' <summary>The template properties' names (frmDgn_TmpProp): the titles of its rights grid's hidden columns (string-table ids,
+''' not in the repository), the separator of the picked users' and roles' ids and names, and whom a right is given to
+''' (0 a role, else a user, as GetAciFromGrd_ reads it).</summary>
+Friend Module TmpPropConst
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_ASN_PII_BY As String = "WAC_DSPL_CLE_TMP_ITEM_ASN_PII_BY"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_ASN_PII_IDT As String = "WAC_DSPL_CLE_TMP_ITEM_ASN_PII_IDT"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_ASN_PII_SCP_AY_ABT_RED_GRM As String = "WAC_DSPL_CLE_TMP_ITEM_ASN_PII_SCP_AY_ABT_RED_GRM"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_AUT_IDT As String = "WAC_DSPL_CLE_TMP_ITEM_AUT_IDT"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_DTA_SCP_AY_ABT_RED_GRP As String = "WAC_DSPL_CLE_TMP_ITEM_DTA_SCP_AY_ABT_RED_GRP"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_SCP_SBO_AY_ABT_RED_GRM As String = "WAC_DSPL_CLE_TMP_ITEM_SCP_SBO_AY_ABT_RED_GRM"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_SCP_SPE_AY_ABT_RED_GRM As String = "WAC_DSPL_CLE_TMP_ITEM_SCP_SPE_AY_ABT_RED_GRM"
+    Friend Const WAC_DSPL_STT_BY_DPT_CH_NAME As String = "WAC_DSPL_STT_BY_DPT_CH_NAME"
+    Friend Const WAC_DSPL_STT_BY_DPT_NAME As String = "WAC_DSPL_STT_BY_DPT_NAME"
+    Friend Const WAC_DSPL_STT_BY_ROL_CH_NAME As String = "WAC_DSPL_STT_BY_ROL_CH_NAME"
+    Friend Const WAC_DSPL_STT_BY_ROL_NAME As String = "WAC_DSPL_STT_BY_ROL_NAME"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_CAN_WCH_WF As String = "WAL_CLE_TMP_ITEM_FRM_CAN_WCH_WF"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_DEL_DTL As String = "WAL_CLE_TMP_ITEM_FRM_DEL_DTL"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_DSLCK_BY_PNT As String = "WAL_CLE_TMP_ITEM_FRM_DSLCK_BY_PNT"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_EXP As String = "WAL_CLE_TMP_ITEM_FRM_EXP"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_INI_DAT As String = "WAL_CLE_TMP_ITEM_FRM_INI_DAT"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_LCK_BY_PNT As String = "WAL_CLE_TMP_ITEM_FRM_LCK_BY_PNT"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_OPR_ALW As String = "WAL_CLE_TMP_ITEM_FRM_OPR_ALW"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_PIC_IMP As String = "WAL_CLE_TMP_ITEM_FRM_PIC_IMP"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_SEL_FLD As String = "WAL_CLE_TMP_ITEM_FRM_SEL_FLD"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_SV_LCL As String = "WAL_CLE_TMP_ITEM_FRM_SV_LCL"
+    Friend Const WAL_CLE_TMP_ITEM_PRT_ALW As String = "WAL_CLE_TMP_ITEM_PRT_ALW"
+    Friend Const MSplitChar As String = ","
+
+    Friend Enum CESEnum_WaAuthBy
+        ESWABR = 0
+        ESWABU = 1
+    End Enum
+End Module
