@@ -212,3 +212,16 @@ Friend Module TmpPropConst
         ESWABU = 1
     End Enum
 End Module
+
+''' <summary>The dictionary tree editor's names (frmAdm_StdTree): the sort orders, the base types a level field may have,
+''' and the kind and use of the expression that filters the tree's rows.</summary>
+Friend Module StdTreeConst
+    Friend Const cstOrdTypeNone As Integer = CESEnum_OrdType.eOrderByNone
+    Friend Const cstOrdTypeAsc As Integer = CESEnum_OrdType.eOrderByAsc
+    Friend Const cstOrdTypeDesc As Integer = CESEnum_OrdType.eOrderByDesc
+    Friend Const cstDbtString As Integer = CESEnum_BaseType.esBaseTypeString
+    Friend Const cstDbtInteger As Integer = CESEnum_BaseType.esBaseTypeNum
+    Friend Const cstDbtDouble As Integer = CESEnum_BaseType.esBaseTypeNum
+    Friend Const cstExpTypeBool As Enum_ExpDataType = Enum_ExpDataType.esDTypeBoolean
+    Friend Const cstExpUseForCond As Enum_esExpUseFor = Enum_esExpUseFor.esStdWhere
+End Module

@@ -1328,6 +1328,8 @@ public enum CESEnum_TreeOrderBy : int {
     none = 0,
     classFld = 1,
     ShowFld = 2,
+    // the dictionary tree editor's name (frmAdm_StdTree): ordered by the class field
+    cstTreeOrderByNo = classFld,
 }
 public enum CESEnum_TreeStyle : int {
     multiflds = 0,
@@ -1335,4 +1337,6 @@ public enum CESEnum_TreeStyle : int {
     selfprop = 2,
     DefaultStyle = multiflds,
     Enum_Grade = multiflds, Enum_CodeName = keylens,
+    // the dictionary tree editor's names (frmAdm_StdTree): by level fields, by code lengths, by parent key
+    cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
 }
