@@ -225,3 +225,22 @@ Friend Module StdTreeConst
     Friend Const cstExpTypeBool As Enum_ExpDataType = Enum_ExpDataType.esDTypeBoolean
     Friend Const cstExpUseForCond As Enum_esExpUseFor = Enum_esExpUseFor.esStdWhere
 End Module
+
+''' <summary>The update rule's table picker's names (frmDgn_RuleUpd_Table): the key prefixes of its tree's nodes (the
+''' headings, menus, templates and system templates), its image keys, which tables a node lists, and a hidden column's
+''' title.</summary>
+Friend Module RuleUpdTableConst
+    Friend Const m_csNodKeyPreEX As String = "EX"
+    Friend Const m_csNodKeyPreMn As String = "MN"
+    Friend Const m_csNodKeyPreTmp As String = "TMP"
+    Friend Const m_csSysTmpl As String = "SYS"
+    Friend Const m_csImgKeyFolderOpen As String = "FolderOpen"
+    Friend Const m_csImgKeyPnLeaf As String = "PnLeaf"
+    Friend Const m_csSTNodAll As String = "All"
+    Friend Const m_csSTNodOut As String = "Out"
+    Friend Const m_csSTNodSys As String = "Sys"
+    Friend Const m_csSTNodInd As String = "Ind"
+    Friend Const m_csSTByNode As String = "ByNode"
+    Friend Const m_csSTByMnu As String = "ByMnu"
+    Friend Const cksUserFriendlyName As String = "UserFriendlyName"
+End Module
