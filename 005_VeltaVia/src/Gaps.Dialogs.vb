@@ -244,3 +244,15 @@ Friend Module RuleUpdTableConst
     Friend Const m_csSTByMnu As String = "ByMnu"
     Friend Const cksUserFriendlyName As String = "UserFriendlyName"
 End Module
+
+''' <summary>The separators of the template lists that save-as rewrites (frmDgn_TmpSaveAs), as the core reads them: the
+''' rights' fields "fieldId:access" comma-separated (cACMgr's ByFlds), comma lists of fields (FillFlds, HiddenFlds), the
+''' renamed tables "old,new" separated by ";", and a field's key in its table's fields ("F" and its id, ESRtFields).</summary>
+Friend Module TmpSaveAsConst
+    Friend Const ES_SET_SPLITER As String = ":"
+    Friend Const ES_SET_COMMA As String = ","
+    Friend Const ES_ESCAPE_COMMA As String = ","
+    Friend Const ES_ESCAPE_LINE As String = ","
+    Friend Const ES_ESCAPE_SEMICOLON As String = ";"
+    Friend Const CESC_FIELD_SPLITERS As String = "F"
+End Module
