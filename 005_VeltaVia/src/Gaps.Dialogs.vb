@@ -256,3 +256,11 @@ Friend Module TmpSaveAsConst
     Friend Const ES_ESCAPE_SEMICOLON As String = ";"
     Friend Const CESC_FIELD_SPLITERS As String = "F"
 End Module
+
+Namespace Global.ESCommonClass
+    ''' <summary>Whom a template right is given to (frmDgn_TmpAuth): a role (0) or a user, as cBOAci.AuthBy holds it.</summary>
+    Public Enum AuthBy
+        ByRole = 0
+        ByUser = 1
+    End Enum
+End Namespace
