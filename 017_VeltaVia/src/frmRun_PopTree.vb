@@ -26,6 +26,9 @@ Partial Friend Class frmRun_PopTree
     Private m_oLocalConn As CLDBCommon.IDBAccessor
 
     Private Const cstNodeLoading As String = "..."
+    ''' <summary>The key suffix of the placeholder child a node not yet loaded shows, and the key of a root node.</summary>
+    Private Const cstNodeFill As String = "_fill"
+    Private Const cstRootKey As String = "Root"
 
     Private m_iRtype As CESEnum_TreeStyle
 
@@ -118,7 +121,7 @@ EventErr:
         End If
 
         ' Layout is saved and restored per rtId and tree id, and only when an rtId is given.
-        If m_sRtId <> "" Then LoadFormSettingsXml(Me, m_sRtId, m_oTree.Id)
+        If m_sRtId <> "" Then SettingXmlHelper.LoadFormSettingsXml(Me, m_sRtId, m_oTree.Id)
 
         tv.LeafOnly = m_oTree.LeafOnly
         tv.MultiSelect = m_bMultiSelect
@@ -161,7 +164,7 @@ EventErr:
         If Len(m_sLocalConn) = 0 Then
             m_sLocalConn = g_newConnState.db
         End If
-        m_oLocalConn = CreateDba2Local(m_sLocalConn, "")
+        m_oLocalConn = DBHelper.CreateDba2Local(m_sLocalConn, "")
 
         m_oTreeRepo.Connect(g_newConnState, "", "")
         ' m_iNodeCount is read right after this call to choose between full and level-by-level
@@ -213,10 +216,10 @@ EventErr:
     End Function
 
     Private Sub InitLocalData(ByVal id As Integer, ByVal k As String, ByVal v As String, ByVal fk As String, ByRef arrW As CLDBCommon.cESParams)
-        SetCol(arrW, "id", id, CLDBCommon.ESDataTypes.ESinteger, False, Nothing, False, -1)
-        SetCol(arrW, K_COL, k, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
-        SetCol(arrW, V_COL, v, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
-        SetCol(arrW, Fk_COL, fk, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
+        DBHelper.SetCol(arrW, "id", id, CLDBCommon.ESDataTypes.ESinteger, False, Nothing, False, -1)
+        DBHelper.SetCol(arrW, K_COL, k, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
+        DBHelper.SetCol(arrW, V_COL, v, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
+        DBHelper.SetCol(arrW, Fk_COL, fk, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
 
         m_oLocalConn.InsertTable(STD_TREE_TABLENAME_PREX & CStr(m_oTree.Id), arrW, Nothing, Nothing, Nothing)
     End Sub
@@ -701,7 +704,7 @@ EventErr:
             End Using
         End If
 
-        If m_sRtId <> "" Then SaveFormSettingsXml(Me, m_sRtId, m_oTree.Id)
+        If m_sRtId <> "" Then SettingXmlHelper.SaveFormSettingsXml(Me, m_sRtId, m_oTree.Id)
     End Sub
 
     Private Function IsSelected(ByVal key As String, ByVal v As String) As Boolean

@@ -1339,4 +1339,6 @@ public enum CESEnum_TreeStyle : int {
     Enum_Grade = multiflds, Enum_CodeName = keylens,
     // the dictionary tree editor's names (frmAdm_StdTree): by level fields, by code lengths, by parent key
     cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
+    // the tree picker's names (frmRun_PopTree): the code tree and the parent-key tree, whose keys it may return
+    IDNumberSelectOnlyOnRoot = keylens, ValueSetTree_One = selfprop,
 }
