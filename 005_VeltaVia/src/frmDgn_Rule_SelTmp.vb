@@ -74,7 +74,7 @@ ErrHandle:
         ' Each failing step is reported and then skipped by Resume Next, so the form can still
         ' open with an empty tree or grid.
         On Error GoTo ErrHandler
-        SettingXmlHelper.LoadFormSettingsXml(Me)
+        SettingXmlHelper.LoadFormSettingsXml(Me, "", 0)
 
         '初始化整个模板
         If m_iRuleType = Enum_RuleType.Rt_Expr_TmpWord Then
