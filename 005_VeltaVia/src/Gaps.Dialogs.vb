@@ -264,3 +264,13 @@ Namespace Global.ESCommonClass
         ByUser = 1
     End Enum
 End Namespace
+
+''' <summary>The names of the query rule field dialog's pages (frmDgn_RuleQry_Fld): its prompt page T3 and its sort page
+''' T2, which it adds and removes by name; the print, selection and style pages of another version are none of its pages.</summary>
+Friend Module RuleQryFldTabs
+    Friend Const constErrTab As String = "T3"
+    Friend Const constSortTab As String = "T2"
+    Friend Const constPrintTab As String = "Print"
+    Friend Const constNeedSelTab As String = "NeedSel"
+    Friend Const constStyleTab As String = "Style"
+End Module

@@ -1357,4 +1357,13 @@ Public Class uo_DmsData
             ApplyCursor()
         End Try
     End Sub
+
+    ''' <summary>The wait cursor while the documents load, and the normal one after.</summary>
+    Private Sub WaitCursor()
+        Cursor = Cursors.WaitCursor
+    End Sub
+
+    Private Sub ApplyCursor()
+        Cursor = Cursors.Default
+    End Sub
 End Class
