@@ -274,3 +274,17 @@ Friend Module RuleQryFldTabs
     Friend Const constNeedSelTab As String = "NeedSel"
     Friend Const constStyleTab As String = "Style"
 End Module
+
+''' <summary>What the document relations dialog lists relations of (frmDm_RelationDoc's type: "Rc" a case, "Doc" a
+''' document), as the document view opens it.</summary>
+Friend NotInheritable Class DMRefTypes
+    Public Const Doc_Doc As String = "Doc"
+End Class
+
+Namespace Global.ESDm
+    ''' <summary>Whether the document list shows a column (ESDm's DmColSetting.ShowCol).</summary>
+    Public Enum CESEnum_DmColSetting_ShowCol
+        ColHide = 0
+        ColShow = 1
+    End Enum
+End Namespace

@@ -177,6 +177,8 @@ Public Enum DMTvType
     ''' 2019/02/24
     ''' </summary>
     FindDocs
+    ''' <summary>The document view's name of the search results node.</summary>
+    Search = FindDocs
 End Enum
 
 ''' <summary>

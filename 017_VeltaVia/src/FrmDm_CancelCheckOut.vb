@@ -21,7 +21,7 @@ Public Class frmDm_CancelCheckOut
     ''' <summary>
     ''' If ShowDialog throws, the error is shown and DialogResult.None is returned.
     ''' </summary>
-    Public Function ShowAndReturn(ByVal flag As Integer, ByVal ids As String) As DialogResult
+    Public Function ShowAndReturn(Optional ByVal flag As Integer = 0, Optional ByVal ids As String = "") As DialogResult
         Try
             Me.m_iFlag = flag
             Me.m_sIds = ids

@@ -13,7 +13,7 @@ Public Class frmDm_CheckIn
     Private m_iCheckInTotal As Integer
     Private m_iCheckInSel As Integer
 
-    Public Function ShowAndReturn(ByVal type As Integer, ByVal ids As String, ByVal dmId As Integer) As DialogResult
+    Public Function ShowAndReturn(Optional ByVal type As Integer = 0, Optional ByVal ids As String = "", Optional ByVal dmId As Integer = 0) As DialogResult
 
         m_iType = type
         m_iDMId = dmId

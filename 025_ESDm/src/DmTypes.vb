@@ -24,6 +24,8 @@ Public Enum CESENUM_DMFOLDER_FILTER
     kFilterFolderId
     kFilterPathId
     kFilterPathName
+    ''' <summary>VeltaVia's document view's name of the filter by the folder's id.</summary>
+    All = kFilterFolderId
 End Enum
 
 Public Enum CESENUM_DMFOLDERS_FILTER
