@@ -288,3 +288,11 @@ Namespace Global.ESDm
         ColShow = 1
     End Enum
 End Namespace
+
+''' <summary>The workflow diagram's text ids (Uo_BaseGraphic): no route between two tasks, and its title; the common
+''' resource file they are in.</summary>
+Friend Module GraphicConst
+    Friend Const RES_Route_NULL_W As String = "RES_Route_NULL_W"
+    Friend Const RES_Route_NULL_W_C_W As String = "RES_Route_NULL_W_C_W"
+    Friend Const Res_Common As String = ""
+End Module

@@ -97,6 +97,12 @@ Public Class Uo_BaseGraphic
             Return DirectCast(m_oShapes(keyOrIndex), CShape)
         End Get
     End Property
+    ''' <summary>The shape of a key or 1-based position, as the connectors (CLine) index the diagram.</summary>
+    Default Public ReadOnly Property Item(ByVal keyOrIndex As Object) As CShape
+        Get
+            Return Shapes(keyOrIndex)
+        End Get
+    End Property
     ''' <summary>
     ''' Returns the internal collection itself, so changes made through it change the diagram.
     ''' </summary>
@@ -636,7 +642,7 @@ Public Class Uo_BaseGraphic
             iIndex = m_oShapes.Count
             If iIndex > 0 Then
                 For ii = 1 To iIndex Step 1
-                    oShape = CShape(m_oShapes(ii))
+                    oShape = CType(m_oShapes(ii), CShape)
                     sXml = oShape.ShapesToXml
                     ' xmlElement is never attached to xmlDoc, so each LoadXml replaces only the
                     ' parsed fragment. Its root can then be moved under Nodes because it has
@@ -653,8 +659,8 @@ Public Class Uo_BaseGraphic
             iIndex = m_oLines.Count
             If iIndex > 0 Then
                 For ii = 1 To iIndex Step 1
-                    oLine = CLine(m_oLines(ii))
-                    sXml = oLine.LinesToXml
+                    oLine = CType(m_oLines(ii), CLine)
+                    sXml = oLine.ToXml
                     xmlDoc.LoadXml(sXml)
                     xmlNode = xmlDoc.DocumentElement
                     xmlLines.AppendChild(xmlNode)

@@ -1257,6 +1257,8 @@ public enum CESEnum_TextAlign : int {
     alignLeft = 1,
     alignMiddle = 2,
     alignRight = 3,
+    // the workflow diagram's name (Uo_BaseGraphic)
+    Center = alignMiddle,
 }
 public enum CESEnum_TimeFmt : int {
     DateOrTime = 0,
