@@ -7,6 +7,10 @@ using System.Xml;
 /// </summary>
 public class cWfTask
 {
+    /// <summary>The task kinds under the workflow designer's names (frmDgn_wf): the launching task, an ordinary
+    /// (copy) task, a transfer, a joint task and an embedded one.</summary>
+    public const CESEnum_wfTaskType LaunchTaskMode = CESEnum_wfTaskType.startTask, CopyTaskMode = CESEnum_wfTaskType.normalTask,
+        TransferTaskMode = CESEnum_wfTaskType.transTask, JointTaskMode = CESEnum_wfTaskType.JointTask, CollIMode = CESEnum_wfTaskType.InTask;
     /// <summary>
     /// 任务结点Id号
     /// </summary>

@@ -170,6 +170,8 @@ namespace CommonLib
         User = 3,
         // the workflow designer's names (frmDgn_wfTask*)
         enuScope_Actor = Actor, enuScope_Field = byField, enuScope_Role = job, enuScope_User = User, AuthByFld = byField, AuthByPerson = User, AuthByRole = job, AuthByStep = Actor,
+        // the workflow designer's names (frmDgn_wf)
+        wfScopeType_Role = job, wfScopeType_Rtf = byField,
 }
 
     /// <summary>
@@ -253,6 +255,8 @@ namespace CommonLib
         repeatedly,
         // the workflow designer's names
         IfRemindOnce = once, IfRemindMoreThanOnce = repeatedly,
+        // the workflow designer's name (frmDgn_wf)
+        wfRmd_None = noRemind,
 }
 
     //时间单位-->数据库中的数据
@@ -272,8 +276,10 @@ namespace CommonLib
     {
         sender = 0,
         initiator,
-        AllActor
-    }
+        AllActor,
+        // the workflow designer's name (frmDgn_wf)
+        wftActor_Person = sender,
+}
 
     //操作者用户关系0-自己；1-上级；2-直属下级；3-全部下级
     public enum CESEnum_wfUserRela
@@ -294,6 +300,8 @@ namespace CommonLib
         fldtime,
         // the workflow designer's names
         NONE_DEAD_LINE = noDeadline, NoneLimit = noDeadline, DEAD_DURATION = Interval, EndByXxDay = Interval, DEAD_DAY_TIME = timePoint, EndByXxTime = timePoint, EndByFld = fldtime,
+        // the workflow designer's names (frmDgn_wf)
+        wfDL_None = noDeadline, wfDL_Days = Interval, wfDL_Time = timePoint, wfDL_DayTime = IvAndTp, wfDL_byField = fldtime,
 }
 
     /// <summary>
