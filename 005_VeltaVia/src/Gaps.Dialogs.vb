@@ -148,3 +148,151 @@ End Module
 Friend Module ViewDesignerConst
     Friend Const g_iBaseCtlResMin As Integer = 37000
 End Module
+
+''' <summary>The date format the case-save dialog shows the day in (frmRun_CaseSave).</summary>
+Friend Module DateFormatConst
+    Friend Const g_ESDateTimeFormat_System As String = "yyyy-MM-dd"
+End Module
+
+''' <summary>The workflow task dialog's names (frmDgn_wfTask): the separators of its field lists ("table.field" entries,
+''' comma-separated, and the fields' ids), the mark after a notice that is on, the relations of a task's actors to the
+''' sender (its check boxes 0 to 3), and the units of a deadline as its list orders them (as the core's wftimeUnit).</summary>
+Friend Module WfTaskConst
+    Friend Const SPLIT_MARK As String = "."
+    Friend Const SPLIT_MARK1 As String = ","
+    Friend Const SPLIT_MARK2 As String = ","
+    Friend Const g_strChecked As String = " √"
+
+    Friend Enum egRelation
+        SameDept = 0
+        UpDept = 1
+        DownDept = 2
+        SameProc = 3
+    End Enum
+
+    Friend Enum wfDunUnit
+        Minute = CESEnum_wftimeUnit.tuMinute
+        Hour = CESEnum_wftimeUnit.tuHour
+        Day = CESEnum_wftimeUnit.tuDay
+        Week = CESEnum_wftimeUnit.tuWeek
+        Month = CESEnum_wftimeUnit.tuMonth
+    End Enum
+End Module
+
+''' <summary>The template properties' names (frmDgn_TmpProp): the titles of its rights grid's hidden columns (string-table ids,
+''' not in the repository), the separator of the picked users' and roles' ids and names, and whom a right is given to
+''' (0 a role, else a user, as GetAciFromGrd_ reads it).</summary>
+Friend Module TmpPropConst
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_ASN_PII_BY As String = "WAC_DSPL_CLE_TMP_ITEM_ASN_PII_BY"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_ASN_PII_IDT As String = "WAC_DSPL_CLE_TMP_ITEM_ASN_PII_IDT"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_ASN_PII_SCP_AY_ABT_RED_GRM As String = "WAC_DSPL_CLE_TMP_ITEM_ASN_PII_SCP_AY_ABT_RED_GRM"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_AUT_IDT As String = "WAC_DSPL_CLE_TMP_ITEM_AUT_IDT"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_DTA_SCP_AY_ABT_RED_GRP As String = "WAC_DSPL_CLE_TMP_ITEM_DTA_SCP_AY_ABT_RED_GRP"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_SCP_SBO_AY_ABT_RED_GRM As String = "WAC_DSPL_CLE_TMP_ITEM_SCP_SBO_AY_ABT_RED_GRM"
+    Friend Const WAC_DSPL_CLE_TMP_ITEM_SCP_SPE_AY_ABT_RED_GRM As String = "WAC_DSPL_CLE_TMP_ITEM_SCP_SPE_AY_ABT_RED_GRM"
+    Friend Const WAC_DSPL_STT_BY_DPT_CH_NAME As String = "WAC_DSPL_STT_BY_DPT_CH_NAME"
+    Friend Const WAC_DSPL_STT_BY_DPT_NAME As String = "WAC_DSPL_STT_BY_DPT_NAME"
+    Friend Const WAC_DSPL_STT_BY_ROL_CH_NAME As String = "WAC_DSPL_STT_BY_ROL_CH_NAME"
+    Friend Const WAC_DSPL_STT_BY_ROL_NAME As String = "WAC_DSPL_STT_BY_ROL_NAME"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_CAN_WCH_WF As String = "WAL_CLE_TMP_ITEM_FRM_CAN_WCH_WF"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_DEL_DTL As String = "WAL_CLE_TMP_ITEM_FRM_DEL_DTL"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_DSLCK_BY_PNT As String = "WAL_CLE_TMP_ITEM_FRM_DSLCK_BY_PNT"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_EXP As String = "WAL_CLE_TMP_ITEM_FRM_EXP"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_INI_DAT As String = "WAL_CLE_TMP_ITEM_FRM_INI_DAT"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_LCK_BY_PNT As String = "WAL_CLE_TMP_ITEM_FRM_LCK_BY_PNT"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_OPR_ALW As String = "WAL_CLE_TMP_ITEM_FRM_OPR_ALW"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_PIC_IMP As String = "WAL_CLE_TMP_ITEM_FRM_PIC_IMP"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_SEL_FLD As String = "WAL_CLE_TMP_ITEM_FRM_SEL_FLD"
+    Friend Const WAL_CLE_TMP_ITEM_FRM_SV_LCL As String = "WAL_CLE_TMP_ITEM_FRM_SV_LCL"
+    Friend Const WAL_CLE_TMP_ITEM_PRT_ALW As String = "WAL_CLE_TMP_ITEM_PRT_ALW"
+    Friend Const MSplitChar As String = ","
+
+    Friend Enum CESEnum_WaAuthBy
+        ESWABR = 0
+        ESWABU = 1
+    End Enum
+End Module
+
+''' <summary>The dictionary tree editor's names (frmAdm_StdTree): the sort orders, the base types a level field may have,
+''' and the kind and use of the expression that filters the tree's rows.</summary>
+Friend Module StdTreeConst
+    Friend Const cstOrdTypeNone As Integer = CESEnum_OrdType.eOrderByNone
+    Friend Const cstOrdTypeAsc As Integer = CESEnum_OrdType.eOrderByAsc
+    Friend Const cstOrdTypeDesc As Integer = CESEnum_OrdType.eOrderByDesc
+    Friend Const cstDbtString As Integer = CESEnum_BaseType.esBaseTypeString
+    Friend Const cstDbtInteger As Integer = CESEnum_BaseType.esBaseTypeNum
+    Friend Const cstDbtDouble As Integer = CESEnum_BaseType.esBaseTypeNum
+    Friend Const cstExpTypeBool As Enum_ExpDataType = Enum_ExpDataType.esDTypeBoolean
+    Friend Const cstExpUseForCond As Enum_esExpUseFor = Enum_esExpUseFor.esStdWhere
+End Module
+
+''' <summary>The update rule's table picker's names (frmDgn_RuleUpd_Table): the key prefixes of its tree's nodes (the
+''' headings, menus, templates and system templates), its image keys, which tables a node lists, and a hidden column's
+''' title.</summary>
+Friend Module RuleUpdTableConst
+    Friend Const m_csNodKeyPreEX As String = "EX"
+    Friend Const m_csNodKeyPreMn As String = "MN"
+    Friend Const m_csNodKeyPreTmp As String = "TMP"
+    Friend Const m_csSysTmpl As String = "SYS"
+    Friend Const m_csImgKeyFolderOpen As String = "FolderOpen"
+    Friend Const m_csImgKeyPnLeaf As String = "PnLeaf"
+    Friend Const m_csSTNodAll As String = "All"
+    Friend Const m_csSTNodOut As String = "Out"
+    Friend Const m_csSTNodSys As String = "Sys"
+    Friend Const m_csSTNodInd As String = "Ind"
+    Friend Const m_csSTByNode As String = "ByNode"
+    Friend Const m_csSTByMnu As String = "ByMnu"
+    Friend Const cksUserFriendlyName As String = "UserFriendlyName"
+End Module
+
+''' <summary>The separators of the template lists that save-as rewrites (frmDgn_TmpSaveAs), as the core reads them: the
+''' rights' fields "fieldId:access" comma-separated (cACMgr's ByFlds), comma lists of fields (FillFlds, HiddenFlds), the
+''' renamed tables "old,new" separated by ";", and a field's key in its table's fields ("F" and its id, ESRtFields).</summary>
+Friend Module TmpSaveAsConst
+    Friend Const ES_SET_SPLITER As String = ":"
+    Friend Const ES_SET_COMMA As String = ","
+    Friend Const ES_ESCAPE_COMMA As String = ","
+    Friend Const ES_ESCAPE_LINE As String = ","
+    Friend Const ES_ESCAPE_SEMICOLON As String = ";"
+    Friend Const CESC_FIELD_SPLITERS As String = "F"
+End Module
+
+Namespace Global.ESCommonClass
+    ''' <summary>Whom a template right is given to (frmDgn_TmpAuth): a role (0) or a user, as cBOAci.AuthBy holds it.</summary>
+    Public Enum AuthBy
+        ByRole = 0
+        ByUser = 1
+    End Enum
+End Namespace
+
+''' <summary>The names of the query rule field dialog's pages (frmDgn_RuleQry_Fld): its prompt page T3 and its sort page
+''' T2, which it adds and removes by name; the print, selection and style pages of another version are none of its pages.</summary>
+Friend Module RuleQryFldTabs
+    Friend Const constErrTab As String = "T3"
+    Friend Const constSortTab As String = "T2"
+    Friend Const constPrintTab As String = "Print"
+    Friend Const constNeedSelTab As String = "NeedSel"
+    Friend Const constStyleTab As String = "Style"
+End Module
+
+''' <summary>What the document relations dialog lists relations of (frmDm_RelationDoc's type: "Rc" a case, "Doc" a
+''' document), as the document view opens it.</summary>
+Friend NotInheritable Class DMRefTypes
+    Public Const Doc_Doc As String = "Doc"
+End Class
+
+Namespace Global.ESDm
+    ''' <summary>Whether the document list shows a column (ESDm's DmColSetting.ShowCol).</summary>
+    Public Enum CESEnum_DmColSetting_ShowCol
+        ColHide = 0
+        ColShow = 1
+    End Enum
+End Namespace
+
+''' <summary>The workflow diagram's text ids (Uo_BaseGraphic): no route between two tasks, and its title; the common
+''' resource file they are in.</summary>
+Friend Module GraphicConst
+    Friend Const RES_Route_NULL_W As String = "RES_Route_NULL_W"
+    Friend Const RES_Route_NULL_W_C_W As String = "RES_Route_NULL_W_C_W"
+    Friend Const Res_Common As String = ""
+End Module

@@ -1257,6 +1257,8 @@ public enum CESEnum_TextAlign : int {
     alignLeft = 1,
     alignMiddle = 2,
     alignRight = 3,
+    // the workflow diagram's name (Uo_BaseGraphic)
+    Center = alignMiddle,
 }
 public enum CESEnum_TimeFmt : int {
     DateOrTime = 0,
@@ -1328,6 +1330,8 @@ public enum CESEnum_TreeOrderBy : int {
     none = 0,
     classFld = 1,
     ShowFld = 2,
+    // the dictionary tree editor's name (frmAdm_StdTree): ordered by the class field
+    cstTreeOrderByNo = classFld,
 }
 public enum CESEnum_TreeStyle : int {
     multiflds = 0,
@@ -1335,4 +1339,8 @@ public enum CESEnum_TreeStyle : int {
     selfprop = 2,
     DefaultStyle = multiflds,
     Enum_Grade = multiflds, Enum_CodeName = keylens,
+    // the dictionary tree editor's names (frmAdm_StdTree): by level fields, by code lengths, by parent key
+    cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
+    // the tree picker's names (frmRun_PopTree): the code tree and the parent-key tree, whose keys it may return
+    IDNumberSelectOnlyOnRoot = keylens, ValueSetTree_One = selfprop,
 }
