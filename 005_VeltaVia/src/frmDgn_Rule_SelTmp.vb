@@ -74,7 +74,7 @@ ErrHandle:
         ' Each failing step is reported and then skipped by Resume Next, so the form can still
         ' open with an empty tree or grid.
         On Error GoTo ErrHandler
-        SettingXmlHelper.LoadFormSettingsXml(Me)
+        SettingXmlHelper.LoadFormSettingsXml(Me, "", 0)
 
         '初始化整个模板
         If m_iRuleType = Enum_RuleType.Rt_Expr_TmpWord Then
@@ -225,7 +225,7 @@ ErrHandler:
 
     Private Sub tv_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tv.AfterSelect
         ' The node key minus its first character is used as the class filter.
-        ShowTmp(Right(e.Node.Name, Len(e.Node.Name) - 1))
+        ShowTmp(Strings.Right(e.Node.Name, Len(e.Node.Name) - 1))
     End Sub
 
     Private Sub ShowTmp(Optional ByVal className As String = "")

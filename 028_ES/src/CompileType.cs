@@ -195,7 +195,7 @@ public enum CESEnum_BaseType : int {
     image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
     ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
     PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
-    TChar = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
+    TChar = esBaseTypeString, TVarcharArr = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
     Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
     String = esBaseTypeString, BPic = esBaseTypePic, BFile = esBaseTypeLink, ftLink = esBaseTypeLink, Doc = esBaseTypeLink, // ObmeNix's spellings
     cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
@@ -1288,6 +1288,8 @@ public enum CESEnum_TextAlign : int {
     alignLeft = 1,
     alignMiddle = 2,
     alignRight = 3,
+    // the workflow diagram's name (Uo_BaseGraphic)
+    Center = alignMiddle,
 }
 public enum CESEnum_TimeFmt : int {
     DateOrTime = 0,
@@ -1363,6 +1365,8 @@ public enum CESEnum_TreeOrderBy : int {
     none = 0,
     classFld = 1,
     ShowFld = 2,
+    // the dictionary tree editor's name (frmAdm_StdTree): ordered by the class field
+    cstTreeOrderByNo = classFld,
 }
 public enum CESEnum_TreeStyle : int {
     multiflds = 0,
@@ -1370,4 +1374,8 @@ public enum CESEnum_TreeStyle : int {
     selfprop = 2,
     DefaultStyle = multiflds,
     Enum_Grade = multiflds, Enum_CodeName = keylens,
+    // the dictionary tree editor's names (frmAdm_StdTree): by level fields, by code lengths, by parent key
+    cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
+    // the tree picker's names (frmRun_PopTree): the code tree and the parent-key tree, whose keys it may return
+    IDNumberSelectOnlyOnRoot = keylens, ValueSetTree_One = selfprop,
 }
