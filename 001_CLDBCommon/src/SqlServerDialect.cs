@@ -17,7 +17,7 @@ namespace CLDBCommon
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
     /// enable_ignore_case_in_dquotes), and drops dbo., the linked-server mark @., and the hints
-    /// with (nolock) and (rowlock,nolock); a temp table #name or ##name to pg_temp.name, and the row
+    /// with (nolock) and (rowlock,nolock) and the join hints of inner hash/merge/loop join; a temp table #name or ##name to pg_temp.name, and the row
     /// number identity(int,1,1) of a SELECT … INTO to row_number() over (). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
@@ -200,6 +200,7 @@ namespace CLDBCommon
                 if (wl == "dbo" && next.StartsWith(".")) { i = e + 1; continue; }
                 if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }
                 if (wl == "@" && next.StartsWith(".")) { i = e + 1; continue; }
+                if ((wl == "hash" || wl == "merge" || wl == "loop") && prev == "inner" && At(sql, call, "join")) { i = call; continue; }
                 if (wl == "with" && (At(sql, call, "(nolock)") || At(sql, call, "(rowlock,nolock)")))
                 {
                     i = sql.IndexOf(')', e) + 1;

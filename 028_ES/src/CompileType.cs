@@ -614,7 +614,7 @@ public enum CESEnum_KeyName : int {
     KN_Id = esById,
     KeyId = esById,
     LoginName = esbylogin,
-    RtId = esByRt,
+    RtId = esById,
     RtName = esByRt,
     keyLogName = esbylogin,
     knId = esById,

@@ -62,7 +62,7 @@ public partial class cESM : BaseDBOperator
     /// <summary>The template's tables for the user, without the rights and options, which the caller does not read.</summary>
     public bool GetBenchTmpTable(ref ESRtTables tabs, string rtId, int userId, int tId)
     {
-        cUserTmpAcl acl = null;
+        cUserTmpAcl acl = new cUserTmpAcl();
         return GetBenchTmpTable(ref tabs, ref acl, rtId, userId, new ESCore3.CESType_UserOption(), tId);
     }
 

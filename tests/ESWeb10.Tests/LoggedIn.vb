@@ -31,7 +31,7 @@ Public Class PageHost
     Public Sub LogIn(db As String, userId As Integer)
         m_session = New HttpSessionStateContainer(Guid.NewGuid().ToString("N").Substring(0, 24), New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
-        Dim ctx As HttpContext = Context("ESWeb10/ESWeb10/Main1.aspx", "", Nothing, New StringWriter())
+        Dim ctx As HttpContext = Context(New Request("ESWeb10/ESWeb10/Main1.aspx", "", Nothing, False))
         Dim thisConn As New connInfo
         Dim st As CESTypeConnState = DBHelper.GetConnBeforeLogin("127.0.0.1", 7777, db, Path.Combine(HttpRuntime.BinDirectory, "server.ini"))
         st.isWeb = True
@@ -69,17 +69,32 @@ Public Class PageHost
     ''' returns the status code, a new line and the page, or the exception that the page raised. An xhr call carries the
     ''' xh-id header that the pages' scripts send and their answers echo.</summary>
     Public Function Open(url As String, Optional form As String = Nothing, Optional xhr As Boolean = False) As String
+        Dim body As Byte() = Nothing
+        Dim status As String = Send(url, form, xhr, body)
+        Return status & vbLf & Encoding.UTF8.GetString(body)
+    End Function
+
+    ''' <summary>The file that a page hands out (an export), as the browser saves it.</summary>
+    Public Function Download(url As String) As Byte()
+        Dim body As Byte() = Nothing
+        Send(url, Nothing, False, body)
+        Return body
+    End Function
+
+    Private Function Send(url As String, form As String, xhr As Boolean, ByRef body As Byte()) As String
         Dim parts() As String = url.Split({"?"c}, 2)
-        Dim output As New StringWriter()
-        Dim ctx As HttpContext = Context(parts(0), If(parts.Length > 1, parts(1), ""), form, output, xhr)
+        Dim wr As New Request(parts(0), If(parts.Length > 1, parts(1), ""), form, xhr)
+        Dim ctx As HttpContext = Context(wr)
         Try
             Dim page As IHttpHandler = UI.PageParser.GetCompiledPageInstance("~/" & parts(0), HttpRuntime.AppDomainAppPath & parts(0), ctx)
             ctx.Handler = page
             page.ProcessRequest(ctx)
             ctx.Response.Flush()
-            Return ctx.Response.StatusCode & vbLf & If(ctx.Response.RedirectLocation, "") & output.ToString()
+            body = wr.Body.ToArray()
+            Return ctx.Response.StatusCode & vbLf & If(ctx.Response.RedirectLocation, "")
         Catch ex As Exception
-            Return "500" & vbLf & ex.ToString()
+            body = Encoding.UTF8.GetBytes(ex.ToString())
+            Return "500"
         Finally
             HttpContext.Current = Nothing
         End Try
@@ -90,8 +105,8 @@ Public Class PageHost
         Return If(DirectCast(m_session, IHttpSessionState)(key), "").ToString()
     End Function
 
-    Private Function Context(page As String, query As String, form As String, output As TextWriter, Optional xhr As Boolean = False) As HttpContext
-        Dim ctx As New HttpContext(New Request(page, query, form, output, xhr))
+    Private Function Context(wr As Request) As HttpContext
+        Dim ctx As New HttpContext(wr)
         SessionStateUtility.AddHttpSessionStateToContext(ctx, m_session)
         HttpContext.Current = ctx
         Return ctx
@@ -102,11 +117,48 @@ Public Class PageHost
         Inherits SimpleWorkerRequest
         Private ReadOnly m_form As Byte()
         Private ReadOnly m_xhr As Boolean
+        Private ReadOnly m_page As String, m_query As String
 
-        Public Sub New(page As String, query As String, form As String, output As TextWriter, xhr As Boolean)
-            MyBase.New(page, query, output)
+        ''' <summary>What the page sent, text and files alike.</summary>
+        Public ReadOnly Body As New MemoryStream()
+
+        Public Sub New(page As String, query As String, form As String, xhr As Boolean)
+            MyBase.New(page, query, TextWriter.Null)
             If form IsNot Nothing Then m_form = Encoding.UTF8.GetBytes(form)
             m_xhr = xhr
+            m_page = page
+            m_query = query
+        End Sub
+
+        ' The page's whole path is its path (SimpleWorkerRequest takes what follows the first folder as path info), so the
+        ' pages' relative paths (Server.MapPath("../chart")) resolve as in the site.
+        Public Overrides Function GetUriPath() As String
+            Return "/" & m_page
+        End Function
+
+        Public Overrides Function GetFilePath() As String
+            Return "/" & m_page
+        End Function
+
+        Public Overrides Function GetPathInfo() As String
+            Return ""
+        End Function
+
+        Public Overrides Function GetFilePathTranslated() As String
+            Return Path.Combine(HttpRuntime.AppDomainAppPath, m_page)
+        End Function
+
+        Public Overrides Function GetRawUrl() As String
+            Return "/" & m_page & If(m_query = "", "", "?" & m_query)
+        End Function
+
+        Public Overrides Sub SendResponseFromMemory(data() As Byte, length As Integer)
+            Body.Write(data, 0, length)
+        End Sub
+
+        Public Overrides Sub SendResponseFromFile(filename As String, offset As Long, length As Long)
+            Dim bytes() As Byte = File.ReadAllBytes(filename)
+            Body.Write(bytes, CInt(offset), CInt(If(length < 0, bytes.Length - offset, length)))
         End Sub
 
         Public Overrides Function GetUnknownRequestHeaders() As String()()

@@ -24,10 +24,10 @@
 	   	<ul class="ul-left-row">
 	    	<li class="li-row">
                 <div class="div-col M6 L6">
-                    <asp:LinkButton ID="btnFirst" runat="server" /><asp:Label ID="lblFirst" runat="server" />
-                    <asp:LinkButton ID="btnPre" runat="server" /><asp:Label ID="lblPre" runat="server" />
-                    <asp:LinkButton ID="btnNext" runat="server" /><asp:Label ID="lblNext" runat="server" />
-                    <asp:LinkButton ID="btnLast" runat="server" /><asp:Label ID="lblLast" runat="server" />
+                    <asp:LinkButton ID="btnFirst" runat="server" OnCommand="PageChange" CommandArgument="first" /><asp:Label ID="lblFirst" runat="server" />
+                    <asp:LinkButton ID="btnPre" runat="server" OnCommand="PageChange" CommandArgument="pre" /><asp:Label ID="lblPre" runat="server" />
+                    <asp:LinkButton ID="btnNext" runat="server" OnCommand="PageChange" CommandArgument="next" /><asp:Label ID="lblNext" runat="server" />
+                    <asp:LinkButton ID="btnLast" runat="server" OnCommand="PageChange" CommandArgument="last" /><asp:Label ID="lblLast" runat="server" />
                     <asp:Label ID="lblCurPage" runat="server" /><asp:Label ID="lblPageNum" runat="server" />
                     <asp:TextBox ID="txtCurPage" runat="server" /><asp:Button ID="btnGo" runat="server" />
                 </div> 

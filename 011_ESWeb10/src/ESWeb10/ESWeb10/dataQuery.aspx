@@ -12,15 +12,20 @@
 <div id="export" runat="server"></div>
 <asp:Label ID="lbl0" runat="server" />
 <asp:UpdatePanel ID="UpdatePanel1" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<asp:DataGrid ID="dbGrid0" runat="server" />
+<asp:DataGrid ID="dbGrid0" runat="server"><Columns>
+<asp:TemplateColumn><ItemTemplate><input type="checkbox" runat="server" /></ItemTemplate></asp:TemplateColumn><asp:TemplateColumn />
+<asp:ButtonColumn CommandName="Select" /><asp:HyperLinkColumn /><asp:ButtonColumn CommandName="open" /><asp:ButtonColumn CommandName="redo" />
+<asp:ButtonColumn CommandName="undo" /><asp:ButtonColumn CommandName="update" /><asp:ButtonColumn CommandName="delete" />
+<asp:ButtonColumn CommandName="lock" /><asp:ButtonColumn CommandName="unlock" /><asp:HyperLinkColumn />
+</Columns></asp:DataGrid>
 <asp:Label ID="lblRecordNum" runat="server" />
-<asp:LinkButton ID="btnFirst" runat="server" />
+<asp:LinkButton ID="btnFirst" runat="server" OnCommand="PageChange" CommandArgument="first" />
 <asp:Label ID="lblFirst" runat="server" />
-<asp:LinkButton ID="btnPre" runat="server" />
+<asp:LinkButton ID="btnPre" runat="server" OnCommand="PageChange" CommandArgument="pre" />
 <asp:Label ID="lblPre" runat="server" />
-<asp:LinkButton ID="btnNext" runat="server" />
+<asp:LinkButton ID="btnNext" runat="server" OnCommand="PageChange" CommandArgument="next" />
 <asp:Label ID="lblNext" runat="server" />
-<asp:LinkButton ID="btnLast" runat="server" />
+<asp:LinkButton ID="btnLast" runat="server" OnCommand="PageChange" CommandArgument="last" />
 <asp:Label ID="lblLast" runat="server" />
 <asp:Label ID="lblCurPage" runat="server" />
 <asp:Label ID="lblPageNum" runat="server" />

@@ -15,13 +15,13 @@
 <asp:Button ID="btnFuzzy" runat="server" />
 <asp:LinkButton ID="btnSearch" runat="server" />
 <asp:Label ID="lblRecordNum" runat="server" />
-<asp:LinkButton ID="btnFirst" runat="server" />
+<asp:LinkButton ID="btnFirst" runat="server" OnCommand="PageChange" CommandArgument="first" />
 <asp:Label ID="lblFirst" runat="server" />
-<asp:LinkButton ID="btnPre" runat="server" />
+<asp:LinkButton ID="btnPre" runat="server" OnCommand="PageChange" CommandArgument="pre" />
 <asp:Label ID="lblPre" runat="server" />
-<asp:LinkButton ID="btnNext" runat="server" />
+<asp:LinkButton ID="btnNext" runat="server" OnCommand="PageChange" CommandArgument="next" />
 <asp:Label ID="lblNext" runat="server" />
-<asp:LinkButton ID="btnLast" runat="server" />
+<asp:LinkButton ID="btnLast" runat="server" OnCommand="PageChange" CommandArgument="last" />
 <asp:Label ID="lblLast" runat="server" />
 <asp:Label ID="lblCurPage" runat="server" />
 <asp:Label ID="lblPageNum" runat="server" />

@@ -6,13 +6,13 @@
 <asp:LinkButton ID="btnGotoCond" runat="server" />
 <asp:LinkButton ID="btnBatchDowi" runat="server" />
 <asp:Label ID="lblRecordNum" runat="server" />
-<asp:LinkButton ID="btnFirst" runat="server" />
+<asp:LinkButton ID="btnFirst" runat="server" OnCommand="PageChange" CommandArgument="first" />
 <asp:Label ID="lblFirst" runat="server" />
-<asp:LinkButton ID="btnPre" runat="server" />
+<asp:LinkButton ID="btnPre" runat="server" OnCommand="PageChange" CommandArgument="pre" />
 <asp:Label ID="lblPre" runat="server" />
-<asp:LinkButton ID="btnNext" runat="server" />
+<asp:LinkButton ID="btnNext" runat="server" OnCommand="PageChange" CommandArgument="next" />
 <asp:Label ID="lblNext" runat="server" />
-<asp:LinkButton ID="btnLast" runat="server" />
+<asp:LinkButton ID="btnLast" runat="server" OnCommand="PageChange" CommandArgument="last" />
 <asp:Label ID="lblLast" runat="server" />
 <asp:Label ID="lblCurPage" runat="server" />
 <asp:Label ID="lblPageNum" runat="server" />

@@ -4131,3 +4131,19 @@ from ES_Acl a
 join ES_BO b on b.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
 ;
+-- ES_v_TmpAclUser_r (cTmpRepo.GetUserAuthData_: what a user may read of a template and do with its cases): his read grants
+-- on the template, given to him or to a role of his.
+create or replace view ES_v_TmpAclUser_r as
+select t.RtId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.ReadScope, a.PartInProc, a.FillBySub, a.FillBySuper, a.ByFlds,
+    a.ExpSpec, a.HiddenFlds, a.C, a.U, a.D, a.SelfUpd, a.Export, a.ExportList, a.Prt, a.Lock, a.Unlock, a.InitData,
+    a.DeleteDetails, a.InitPic, a.CanWatchWfProc, a.BatchUpd
+from ES_Acl a
+join ES_Tmp t on t.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+where a.R = 1
+;
+-- A task's print settings (cPrjVars' PrtEnabled, PrtReadEnabled), which the data lists read for each case's work item.
+alter table ES_WfTask add column if not exists PrtEnabled int
+;
+alter table ES_WfTask add column if not exists PrtReadEnabled int
+;
