@@ -87,4 +87,23 @@ Public Class AdminTests
         Assert.Equal(1, m_site.AppRows("select 1 from ES_User where UserId = 75 and RegState = 2 and DeptId = 74"))
         Assert.Equal(1, m_site.AppRows("select 1 from ES_UserRegInfo where UserId = 76 and RegState = 3 and NoPassReason = 'Unknown to the staff office'"))
     End Sub
+
+    ''' <summary>The department page (sysDept.aspx) saves a new department under another; a second one of the same number is refused.</summary>
+    <Fact>
+    Public Sub TheAdministratorSavesADepartment()
+        Dim no As String = "D" & DateTime.Now.ToString("HHmmssfff")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/sysDept.aspx?superDeptId=74&superDeptName=Logistics"
+        For Each name As String In {"Inbound", "Outbound"}
+            Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+            form("txtNo") = no
+            form("txtName") = name
+            form("btnOk") = "OK"
+            form.Remove("btnCancel")
+            m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Next
+        Assert.Equal(1, m_site.AppRows("select 1 from ES_Dept where DeptNo = '" & no & "' and DeptName = 'Inbound' and SuperId = 74"))
+        Assert.Equal(0, m_site.AppRows("select 1 from ES_Dept where DeptName = 'Outbound'"))
+    End Sub
 End Class
