@@ -4161,7 +4161,7 @@ from ES_Acl a
 join ES_BO b on b.ObjId = a.ObjId
 left join ES_UserRole ur on ur.RoleId = a.RoleId
 ;
--- A task's print rights on a case dealt and read there (cGetData's lists read them).
+-- A task's print settings (cPrjVars' PrtEnabled, PrtReadEnabled), which the data lists read for each case's work item.
 alter table ES_WfTask add column if not exists PrtEnabled int
 ;
 alter table ES_WfTask add column if not exists PrtReadEnabled int
