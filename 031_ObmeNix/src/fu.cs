@@ -94,6 +94,8 @@ public enum Enum_LayoutItemType {
     /// Values 7 and 8 are skipped; a layout item number in that gap has no name.
     /// </summary>
     NewForm = 9,
+    // CustomHelpers' spellings: a phone number, an action (a new form).
+    Tel = Phone, Action = NewForm,
 }
 
 /// <summary>

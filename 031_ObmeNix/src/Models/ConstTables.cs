@@ -54,6 +54,9 @@ namespace ObmeNix.Models
     /// <summary>A task field's kind in the work item dealer's query, whose column is read through the hidden look-up;
     /// this version has no button fields.</summary>
     public enum ESEnum_RtFldType { btnFld = -1 }
+
+    /// <summary>A list item's font size: 1 is the normal size, above it larger, below it smaller (CustomHelpers).</summary>
+    public enum Enum_ListItemFontSize { 小 = 0, 大 = 2 }
 }
 
 namespace EIC

@@ -74,6 +74,8 @@ namespace ESBasic.RuleConfigExp
         FormList,
         DetailList,
         StdList,
+        // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
+        atModel = FormList, MainTable = FormList, Range = DetailList, DetailTable = DetailList, RangeItem = StdList,
     }
 
     public enum Enum_ListItemType
@@ -89,6 +91,9 @@ namespace ESBasic.RuleConfigExp
         Ttitle,
         NewForm,
         Grid,
+        // CustomHelpers' spellings: plain text is the general item; a QR code, an HTML tag and a red warning are another
+        // version's items, which this version stores for no list.
+        PlainText = general, QRCode = 101, HtmlTag = 102, 红色警告 = 103,
     }
 
     public enum Enum_MbFldUseType
@@ -127,6 +132,8 @@ namespace ESBasic.RuleConfigExp
     {
         Rt,
         Qry,
+        // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
+        cltForm = Rt, Table = Rt, QryList = Qry,
     }
 
     public enum Enum_MbListItemMode
@@ -181,6 +188,8 @@ namespace ESBasic.RuleConfigExp
         // ObmeNix's spellings (the form's and the query's view models).
         list = MainTabFldExpanded, simple = MainTabFlds, dtsingle = DetailTabShowFlds, dtsingle2 = DetailTabExpanded, dtgrid = DetailTabShowList,
         集合 = MainTabFldExpanded, 集合2 = MainTabFlds, 明细列表1 = DetailTabShowFlds, 明细列表3 = DetailTabExpanded, 明细行列 = DetailTabShowList,
+        // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
+        List = MainTabFldExpanded, Grid = DetailTabShowList,
     }
 
     public enum Enum_RuleFillOp
@@ -250,6 +259,8 @@ namespace ESBasic.RuleConfigExp
         inherit,
         leftright,
         updown,
+        // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
+        cslVertical = updown, H = leftright,
     }
 
     public enum Enum_ScenarioShowType
@@ -257,6 +268,8 @@ namespace ESBasic.RuleConfigExp
         page,
         tab,
         normal,
+        // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
+        FromTop = normal, cstsShow = page,
     }
 
     public enum Enum_ScenarioType
@@ -274,6 +287,8 @@ namespace ESBasic.RuleConfigExp
         独立表查询 = Default,
         // ObmeNix's spellings: a new case, a work item, a query.
         Case = FillRc, Task = WorkFlow, Query = Default, MbQry = Default,
+        // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
+        cstInput = FillRc, cstWfTask = WorkFlow,
     }
 
     /// <summary>
