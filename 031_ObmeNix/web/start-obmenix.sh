@@ -24,6 +24,7 @@ http {
     client_max_body_size 100m;
     server {
         listen 127.0.0.1:$PORT;
+        underscores_in_headers on;
         location / {
             include /etc/nginx/fastcgi_params;
             fastcgi_param PATH_INFO "";
@@ -34,7 +35,7 @@ http {
     }
 }
 NGINX
-MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:$FCGI \
+LD_LIBRARY_PATH="$ROOT/bin" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:$FCGI \
     /printlog=True /loglevels=Standard /logfile="$RUN/fastcgi.log" > "$RUN/fastcgi.out" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 sleep 2
