@@ -14,6 +14,8 @@ namespace ObmeNix
         public static void Register(HttpConfiguration config)
         {
             // Web API 路由
+            // The open interface's actions by name, as its callers (GalteNia's modWebService) post to them.
+            config.Routes.MapHttpRoute("MbOpenInterface", "api/MbOpenInterface/{action}/{id}", new { controller = "MbOpenInterface", id = RouteParameter.Optional });
             config.Routes.MapHttpRoute("API Default", "api/{controller}/{id}", new { id = RouteParameter.Optional });
         }
     }

@@ -22,7 +22,7 @@ namespace ObmeNix.Controllers
         /// 处理从微信过来的回调2018-01-25
         /// </summary>
         /// <returns></returns>
-        [HttpGet, HttpPost]
+        [AcceptVerbs(HttpVerbs.Get | HttpVerbs.Post)]
         public string Index(int agentId, string msg_signature, string timestamp, string nonce, string echostr = "")
         {
             WxApps wxa = StateManager.AllWxApps;

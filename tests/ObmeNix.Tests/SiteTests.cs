@@ -1,0 +1,77 @@
+using System;
+using System.Collections.Generic;
+using System.Net;
+using System.Net.Http;
+using System.Text;
+using ES_Tests;
+using Newtonsoft.Json;
+using Xunit;
+
+namespace ObmeNix.Tests
+{
+    [Collection("site")]
+    public class SiteTests
+    {
+        readonly Site site;
+        public SiteTests(Site site) { this.site = site; }
+
+        [Fact]
+        public void WeChatCallback_UrlCheckAnswersTheDecryptedEchoOnlyWhenSigned_AndTakesAMessage()
+        {
+            string ts = "1700000000", nonce = "n0nce", echo = Site.Encrypt("echo-4711");
+            string url = "WxLink/Index?agentId=" + Site.WxAgentId + "&timestamp=" + ts + "&nonce=" + nonce + "&echostr=" + WebUtility.UrlEncode(echo);
+            using (var c = site.Client())
+            {
+                Assert.Equal("echo-4711", c.GetStringAsync(url + "&msg_signature=" + Site.Sign(ts, nonce, echo)).Result);
+                Assert.Equal("", c.GetStringAsync(url + "&msg_signature=" + Site.Sign(ts, nonce, "other")).Result);
+                Assert.Equal("", c.GetStringAsync("WxLink/Index?agentId=1&timestamp=" + ts + "&nonce=" + nonce + "&msg_signature=x&echostr=" + WebUtility.UrlEncode(echo)).Result);
+
+                // A message from WeChat Work is taken (200) and answered with no passive reply.
+                string msg = Site.Encrypt("<xml><ToUserName>" + Site.CorpId + "</ToUserName><MsgType>text</MsgType><Content>hi</Content></xml>");
+                var post = c.PostAsync("WxLink/Index?agentId=" + Site.WxAgentId + "&timestamp=" + ts + "&nonce=" + nonce + "&msg_signature=" + Site.Sign(ts, nonce, msg),
+                    new StringContent("<xml><Encrypt><![CDATA[" + msg + "]]></Encrypt></xml>", Encoding.UTF8, "text/xml")).Result;
+                Assert.Equal(HttpStatusCode.OK, post.StatusCode);
+                Assert.Equal("", post.Content.ReadAsStringAsync().Result);
+            }
+        }
+
+        [Fact]
+        public void DingTalkEntry_OpensTheAppOfItsAgent_AndRefusesAnUnknownAgent()
+        {
+            using (var c = site.Client())
+            {
+                string page = c.GetStringAsync("DingLink/Index?agentId=" + Site.DingAgentId).Result;
+                Assert.Contains("<div id=\"corpId\">dingcorp</div>", page);
+                Assert.Contains("DingLink/Login?agentId=" + Site.DingAgentId, page);
+                Assert.Contains("Agent 999 not exist", c.GetStringAsync("DingLink/Index?agentId=999").Result);
+            }
+        }
+
+        [Fact]
+        public void MobileLogin_IsRefusedByTheLicenceCheck()
+        {
+            var u = site.NewUser("pw-1");
+            using (var c = site.Client())
+            {
+                var form = new FormUrlEncodedContent(new Dictionary<string, string> { { "Server", "127.0.0.1" }, { "Port", "7777" },
+                    { "Db", EsDatabase.AppDb }, { "Uid", u.Login }, { "Pwd", "pw-1" } });
+                var r = c.PostAsync("M/Login", form).Result;
+                string page = r.Content.ReadAsStringAsync().Result;
+                Assert.Equal(HttpStatusCode.OK, r.StatusCode);
+                Assert.True(page.Contains("licence"), page);
+            }
+        }
+
+        [Fact]
+        public void OpenInterface_SendReminder_SkipsADatabaseWithoutWeChatOrDingTalkApps()
+        {
+            using (var c = site.Client())
+            {
+                var body = new StringContent(JsonConvert.SerializeObject(new { Db = "NoAppsDb", UserLogin = "someone", ImBody = "hi" }), Encoding.UTF8, "application/json");
+                string answer = c.PostAsync("api/MbOpenInterface/SendReminder", body).Result.Content.ReadAsStringAsync().Result;
+                Assert.Contains("NoAppsDb", answer);
+                Assert.Contains("跳过", answer);
+            }
+        }
+    }
+}
