@@ -37,12 +37,22 @@ namespace ObmeNix.Tests
             m_root = Path.Combine(m_run, "site");
             Directory.CreateDirectory(m_run);
             using (var p = Process.Start("cp", "-a \"" + Path.Combine(repo, "031_ObmeNix", "web") + "\" \"" + m_root + "\"")) p.WaitForExit();
+            // The in-process host of the pages behind the login (MobileHost) is loaded from the site's bin.
+            // Its shadow copies find the kernel32 stand-in beside ES.dll through a dllmap, as the start script's
+            // LD_LIBRARY_PATH does.
+            File.Copy(typeof(Site).Assembly.Location, Path.Combine(m_root, "bin", "ObmeNix.Tests.dll"), true);
+            File.WriteAllText(Path.Combine(m_root, "bin", "ES.dll.config"), "<configuration><dllmap dll=\"kernel32\" target=\""
+                + Path.Combine(m_root, "bin", "libkernel32.so") + "\" /></configuration>");
             string config = Path.Combine(m_root, "Web.config");
             File.WriteAllText(config, File.ReadAllText(config).Replace("key=\"db\" value=\"ESApp1\"", "key=\"db\" value=\"" + AppDb + "\"")
                 .Replace("127.0.0.1:8086", "127.0.0.1:" + Port));
             Run("");
             for (int i = 0; i < 120 && !Ready(); i++) Thread.Sleep(1000);
         }
+
+        MobileHost m_pages;
+        /// <summary>The site's pages in-process, behind the login (see MobileHost), started on first use.</summary>
+        public MobileHost Pages { get { return m_pages ?? (m_pages = MobileHost.Start(m_root)); } }
 
         bool Ready()
         {

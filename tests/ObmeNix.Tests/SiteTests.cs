@@ -75,3 +75,37 @@ namespace ObmeNix.Tests
         }
     }
 }
+
+namespace ObmeNix.Tests
+{
+    [Collection("site")]
+    public class BehindLoginTests
+    {
+        readonly Site site;
+        public BehindLoginTests(Site site) { this.site = site; }
+
+        [Fact]
+        public void HomePage_ShowsTheAppsGrantedToTheUser_HisRecentOnesFirst()
+        {
+            var u = site.NewUser("pw-2");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            var granted = site.NewTemplate(site.As(u), ref table);
+            var other = site.NewTemplate(site.As(u), ref table);
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "delete from ES_Acl where ObjId in (" + granted.ObjId + "," + other.ObjId + ")");
+            EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, R, C) values (" + (90000 + granted.ObjId) + ", " + granted.ObjId + ", " + u.Id + ", 1, 1)");
+            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable) values (" + (80000 + granted.ObjId) + ", 'g', 'App " + granted.RtId + "', 0, '" + granted.RtId + "', 1), ("
+                + (80000 + other.ObjId) + ", 'o', 'App " + other.RtId + "', 0, '" + other.RtId + "', 1)");
+            EsDatabase.Exec(dba, "insert into ES_URecent (UserId, RecType, RecNo, Pk1, RecTime) values (" + u.Id + ", '1', 1, '" + granted.RtId + "', localtimestamp)");
+
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("M/Main");
+            Assert.True(page.StartsWith("200"), page);
+            int recent = page.IndexOf("<ul id=\"recent\">"), funcs = page.IndexOf("<ul id=\"funcs\">");
+            Assert.True(recent >= 0 && funcs > recent, page);
+            Assert.Contains("App " + granted.RtId, page.Substring(recent, funcs - recent));
+            Assert.Contains("App " + granted.RtId, page.Substring(funcs));
+            Assert.DoesNotContain("App " + other.RtId, page);
+        }
+    }
+}

@@ -3514,6 +3514,18 @@ join ES_Acl a on a.ObjId = t.ObjId and (a.R = 1 or a.C = 1)
 left join ES_UserRole ur on ur.RoleId = a.RoleId
 where f.LinkType = 0
 ;
+-- ES_v_WxFuncRecent: a user's recent mobile functions (MbFuncInfoRepository.GetRecent): the templates he opened last
+-- (ES_URecent, RecType 1, the template opened, by RecNo) that are mobile functions (LinkType 0); the code names no source
+-- for ObjType, QryOnly, QryId, IconProp and W; NULL here.
+create or replace view ES_v_WxFuncRecent as
+select cast(null as int) as ObjType, t.ObjId, r.RecNo as OrdNum, t.RtName as ObjName, t.RtId, r.UserId,
+    cast(null as int) as QryOnly, cast(null as int) as QryId, f.FuncName, f.FuncNo, f.Icon, cast(null as varchar) as IconProp,
+    f.DirectFill, f.DirectFillName, cast(null as int) as W, f.OpType
+from ES_URecent r
+join ES_Tmp t on t.RtId = r.Pk1
+join ES_MbFunc f on f.LinkId = t.RtId and f.LinkType = 0
+where r.RecType = '1'
+;
 -- ES_v_MbKpi: the code names no source for IconProp; NULL here.
 create or replace view ES_v_MbKpi as
 select a.*, j1.RtName, cast(null as varchar) as IconProp
