@@ -29,6 +29,17 @@ public class ESDBView : cPureDt
     public bool UseIsNull;
 
     public CESEnum_ViewDefineType DefineType;
+    /// <summary>Whether the view is written as SQL as it stands (DefineType DirectSql), as the view designer
+    /// (frmDgn_View) sets and reads it; clearing it makes a direct-SQL view simple.</summary>
+    public bool DirectSql
+    {
+        get { return DefineType == CESEnum_ViewDefineType.DirectSql; }
+        set
+        {
+            if (value) DefineType = CESEnum_ViewDefineType.DirectSql;
+            else if (DefineType == CESEnum_ViewDefineType.DirectSql) DefineType = CESEnum_ViewDefineType.Simple;
+        }
+    }
     public UnionDefine UnionDefine = new UnionDefine();
     public string DefineData = "";
 
