@@ -296,3 +296,22 @@ Friend Module GraphicConst
     Friend Const RES_Route_NULL_W_C_W As String = "RES_Route_NULL_W_C_W"
     Friend Const Res_Common As String = ""
 End Module
+
+''' <summary>The attribute names of a template's export XML that the template import reads (frmDgn_TmpImport), the core's own
+''' names for them (cTmpRepo reads LockDts, LockDeleteDts … under these names).</summary>
+Friend NotInheritable Class CESEnum_xmlAttr
+    Public Const IfLockByExp As String = "IfLockByExp"
+    Public Const IfLockDeleteByExp As String = "IfLockDeleteByExp"
+    Public Const LockByUser As String = "LockByUser"
+    Public Const LockDeleteDts As String = "LockDeleteDts"
+    Public Const LockDeleteExpText As String = "LockDeleteExpText"
+    Public Const LockDeleteJoinCond As String = "LockDeleteJoinCond"
+    Public Const LockDts As String = "LockDts"
+    Public Const LockExpText As String = "LockExpText"
+    Public Const LockJoinCond As String = "LockJoinCond"
+    Public Const NO As String = "NO"
+    Public Const Name As String = "Name"
+    Public Const RtTableName As String = "RtTableName"
+    Public Const ViewName As String = "ViewName"
+    Public Const id As String = "id"
+End Class
