@@ -315,3 +315,11 @@ Friend NotInheritable Class CESEnum_xmlAttr
     Public Const ViewName As String = "ViewName"
     Public Const id As String = "id"
 End Class
+
+''' <summary>The table designer's word lookup (frmDgn_Tables: its toolbar's and tree menu's keys "Edit", "Save As" …): the
+''' word in the user's language from the string table, which is not in the repository, so the word itself.</summary>
+Friend NotInheritable Class Lan
+    Friend Shared Function Lookup(ByVal word As String) As String
+        Return ResourceControl.LoadResString(word, word)
+    End Function
+End Class
