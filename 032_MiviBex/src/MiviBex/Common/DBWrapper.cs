@@ -449,7 +449,7 @@ namespace MiviBex.Common
                 // A DAL's "insert … ) select @@IDENTITY" is one batch in SQL Server; PostgreSQL needs the select as a statement of its own.
                 sql = Regex.Replace(sql, @"\)\s*select\s+@@IDENTITY", "); select @@IDENTITY", RegexOptions.IgnoreCase);
                 // ES_DataField's column NotNull is a reserved word in PostgreSQL: the schema names it "notnull".
-                sql = Regex.Replace(sql, @"(?<=[,\s])NotNull(?=[,\s])", "\"notnull\"");
+                sql = Regex.Replace(sql, @"(?<=[,\s])NotNull(?=[,\s=])", "\"notnull\"");
                 sql = CLDBCommon.SqlServerDialect.ToPostgreSql(sql);
                 if (sql.Contains("with (nolock)"))
                 {
