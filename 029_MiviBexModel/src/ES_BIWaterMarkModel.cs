@@ -34,9 +34,9 @@ namespace MiviBex.Model
         public int AppId { get; set; }
         public string AppName { get; set; }
         public int Enable { get; set; }
-        public DateTime LastModifyTime { get; set; }
+        public DateTime? LastModifyTime { get; set; }
         public int LastModifyUserId { get; set; }
-        public DateTime CreateTime { get; set; }
+        public DateTime? CreateTime { get; set; }
 
         [JsonIgnore]
         public string WaterMarkContent
@@ -51,7 +51,7 @@ namespace MiviBex.Model
         [JsonIgnore] public string F_AppName => AppName;
         [JsonIgnore] public string F_WaterMarkContent => WaterMarkContent;
         [JsonIgnore] public int F_Enable => Enable;
-        [JsonIgnore] public DateTime F_LastModifyTime => LastModifyTime;
+        [JsonIgnore] public DateTime? F_LastModifyTime => LastModifyTime;
         [JsonIgnore] public int F_LastModifyUserId => LastModifyUserId;
     }
 }
