@@ -17,7 +17,8 @@ namespace CLDBCommon
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
     /// enable_ignore_case_in_dquotes), and drops dbo., the linked-server mark @., and the hints
-    /// with (nolock) and (rowlock,nolock) and the join hints of inner hash/merge/loop join; a temp table #name or ##name to pg_temp.name, and the row
+    /// with (nolock) and (rowlock,nolock) and the join hints of inner hash/merge/loop join; DATEADD(unit, n, date) to
+    /// date + n * interval '1 unit'; a temp table #name or ##name to pg_temp.name, and the row
     /// number identity(int,1,1) of a SELECT … INTO to row_number() over (). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first
     /// connects to it. Values are bound untyped, so PostgreSQL takes their type from the column,
@@ -201,6 +202,26 @@ namespace CLDBCommon
                 if (next == "..") { sb.Append(w).Append('.'); i = e + 2; prev = wl; continue; }
                 if (wl == "@" && next.StartsWith(".")) { i = e + 1; continue; }
                 if ((wl == "hash" || wl == "merge" || wl == "loop") && prev == "inner" && At(sql, call, "join")) { i = call; continue; }
+                if (wl == "dateadd" && At(sql, call, "("))
+                {
+                    // DATEADD(unit, n, date) is the date plus n units.
+                    List<string> args = new List<string>();
+                    int level = 0, start = call + 1, k = call;
+                    for (; k < sql.Length; k++)
+                    {
+                        if (sql[k] == '(') level++;
+                        else if (sql[k] == ')' && --level == 0) break;
+                        else if (sql[k] == ',' && level == 1) { args.Add(sql.Substring(start, k - start)); start = k + 1; }
+                    }
+                    args.Add(sql.Substring(start, Math.Min(k, sql.Length) - start));
+                    if (args.Count == 3 && k < sql.Length)
+                    {
+                        // The date and n are rewritten in turn as the scan goes on over them.
+                        sql = sql.Substring(0, i) + "(" + args[2] + " + (" + args[1] + ") * interval '1 " + args[0].Trim().ToLowerInvariant()
+                            + "')" + sql.Substring(k + 1);
+                        continue;
+                    }
+                }
                 if (wl == "with" && (At(sql, call, "(nolock)") || At(sql, call, "(rowlock,nolock)")))
                 {
                     i = sql.IndexOf(')', e) + 1;

@@ -442,6 +442,60 @@ public partial class ESUserRepo : BOSet
         return dicUid2LoginTable;
     }
 
+    /// <summary>
+    /// The web's password reset (frmPubResetPwd), before a login: a new code of the login, valid validPeriod minutes and kept
+    /// as the SMS login's code is (ESUser1Repo.SetVerCode); needSend tells the page to send it by SMS (SendVerCode), as it
+    /// does when the system uses SMS.
+    /// </summary>
+    public bool SetVerCode(string userLogin, int validPeriod, ref string verCode, ref bool needSend)
+    {
+        ESUser1Repo codes = new ESUser1Repo();
+        codes.Connect(m_oConnState, "", "");
+        if (!codes.SetVerCode(userLogin, validPeriod, ref verCode))
+        {
+            SetErr(codes.ErrInfo);
+            return false;
+        }
+        m_verCodePeriod = validPeriod;
+        ESSysSettingRepo settings = new ESSysSettingRepo();
+        settings.Connect(m_oConnState, "", "");
+        needSend = settings.GetOption().UseSms;
+        return true;
+    }
+
+    private int m_verCodePeriod;
+
+    /// <summary>
+    /// The password reset's other way for the code: mailed to the login's address, as the e-mail login's code goes
+    /// (ESUserConnSvr1Repo.SendEmailVerCode), when the system sends mail; false, with the reason, when it can't go that way.
+    /// </summary>
+    public bool ResetPwd(string userLogin, string verCode)
+    {
+        ESSysSettingRepo settings = new ESSysSettingRepo();
+        settings.Connect(m_oConnState, "", "");
+        ESUser user = GetOne(userLogin, CESEnum_KeyName.esByNo);
+        if (user == null) return false;
+        if (!settings.GetOption().UseSmtp || string.IsNullOrEmpty(user.Email))
+        {
+            SetErr("The code of " + userLogin + " can't be mailed: the system sends no mail or the user has no address.");
+            return false;
+        }
+        ESUserConnSvr1Repo mail = new ESUserConnSvr1Repo();
+        mail.Connect(m_oConnState);
+        mail.SendEmailVerCode(user.Name, user.Id, user.Email, verCode, m_verCodePeriod);
+        return true;
+    }
+
+    /// <summary>Checks the login's code (ESUser1Repo.VerifyCode); errResult tells a wrong code from an expired one.</summary>
+    public bool VerifyCode(string userLogin, string verCode, ref CESEnum_LoginErrResult errResult)
+    {
+        ESUser1Repo codes = new ESUser1Repo();
+        codes.Connect(m_oConnState, "", "");
+        if (codes.VerifyCode(userLogin, verCode, ref errResult)) return true;
+        SetErr(codes.ErrInfo);
+        return false;
+    }
+
     public void SendVerCode(string userInfo, string verCode, int validPeriod)
     {
         // userInfo must be "name,id,phone", for example "name,12,phone"; a missing part or a

@@ -42,6 +42,16 @@ Public Class AppSite
         Return Dba(m_sys, AppDb).ExecQuery(sql).rowCount
     End Function
 
+    ''' <summary>The number of rows a query of ESSystem gives.</summary>
+    Public Function SysRows(sql As String) As Integer
+        Return Dba(m_sys, "ESSystem").ExecQuery(sql).rowCount
+    End Function
+
+    ''' <summary>The first value a query of the application database gives.</summary>
+    Public Function AppValue(sql As String) As String
+        Return CStr(Dba(m_sys, AppDb).ExecQuery(sql).fields(0))
+    End Function
+
     ''' <summary>A template with one created data table of one text field Item, as the designer makes them.</summary>
     Public Function NewTemplate(name As String, ByRef table As ESRtTable) As cTmp
         Dim st As CESTypeConnState = m_sys
@@ -218,5 +228,35 @@ Public Class PagesBeforeLoginTests
                 Assert.True(m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "' and AccState = " & CInt(CESEnum_AccState.waitAudit)) = 1, body)
             End Using
         Next
+    End Sub
+
+    ''' <summary>frmPubResetPwd.aspx resets a forgotten password: its send button gives the login a code and queues the SMS
+    ''' that carries it (ES_SmQSend, which the SMS device's stand-in can't send here); a wrong code is refused, the right one
+    ''' sets the new password.</summary>
+    <Fact>
+    Public Sub AForgottenPasswordIsResetByASentCode()
+        m_site.SysSql("insert into ES_SysInfo (Id) select 1 where not exists (select 1 from ES_SysInfo where Id = 1)")
+        m_site.SysSql("update ES_SysInfo set UseSMS = 1 where Id = 1")
+        m_site.AppSql("delete from ES_User where UserId = 78")
+        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState, MobilePhone) values (78, 0, 0, 'Mia Chen', 'mchen', 'old', 0, '13800000078')")
+        Dim url As String = "ESWeb10/ESWeb10/frmPubResetPwd.aspx?server=127.0.0.1&app=" & AppSite.AppDb & "&userLogin=mchen"
+        Using c = m_site.Client()
+            Dim post As Func(Of Dictionary(Of String, String), String) = Function(f) c.PostAsync(url, New FormUrlEncodedContent(f)).Result.Content.ReadAsStringAsync().Result
+            Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync(url).Result)
+            form.Remove("btnChangePwd")
+            Dim sent As String = post(form)
+            Assert.True(m_site.AppRows("select 1 from ES_User where UserId = 78 and SmsVCode is not null") = 1, sent)
+            form = Site.FormFields(sent)
+            Assert.True(m_site.SysRows("select 1 from ES_SmQSend where UserId = 78 and MobilePhone = '13800000078'") >= 1)
+            form.Remove("btnSendVerCode")
+            form("txtVerCode") = "x"
+            form("txtNewPwd") = "n3w"
+            form("txtConfirmPwd") = "n3w"
+            post(form)
+            Assert.Equal(1, m_site.AppRows("select 1 from ES_User where UserId = 78 and UserPwd = 'old'"))
+            form("txtVerCode") = m_site.AppValue("select SmsVCode from ES_User where UserId = 78")
+            Dim answer As String = post(form)
+            Assert.Equal(0, m_site.AppRows("select 1 from ES_User where UserId = 78 and UserPwd = 'old'"))
+        End Using
     End Sub
 End Class

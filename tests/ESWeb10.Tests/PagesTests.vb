@@ -13,7 +13,7 @@ Public Class PagesTests
     ''' <summary>Every page's markup compiles against its class and the page answers; the pages still out of the build (README) aside.</summary>
     <Fact>
     Public Sub EveryPageOpens()
-        Dim out() As String = {"frmPubResetPwd.aspx", "getWordFileUrl.aspx"}
+        Dim out() As String = {"getWordFileUrl.aspx"}
         m_site.Pages.LogIn(AppSite.AppDb, 1)
         Dim failed As New List(Of String)
         For Each f As String In Directory.GetFiles(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10"), "*.aspx", SearchOption.AllDirectories)

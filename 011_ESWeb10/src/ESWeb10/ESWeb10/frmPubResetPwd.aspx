@@ -8,7 +8,7 @@
 <asp:TextBox ID="txtNewPwd" runat="server" />
 <asp:TextBox ID="txtConfirmPwd" runat="server" />
 <asp:Button ID="btnChangePwd" runat="server" />
-<input type="hidden" id="SecondLeft" runat="server" />
+<input type="hidden" id="SecondLeft" runat="server" value="0" />
 <asp:Label ID="lblStatus" runat="server" />
 </form>
 </body>
