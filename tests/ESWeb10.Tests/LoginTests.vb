@@ -155,8 +155,8 @@ Public Class PagesBeforeLoginTests
     <Fact>
     Public Sub AMissingCodeOrTypeAnswersItsError()
         Using c = m_site.Client()
-            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""No verification code was sent""", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=1").Result)
-            Assert.Matches("""errNum"":484.*""errMsg"":""No operation type", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx").Result)
+            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""没有发送验证码""", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=1").Result)
+            Assert.Matches("""errNum"":484.*""errMsg"":""没有指定操作类型", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx").Result)
         End Using
     End Sub
 
