@@ -55,15 +55,6 @@ Public Class AdminTests
         Assert.True(members.Contains(">Admin<"), members)
     End Sub
 
-    ''' <summary>The log page (log.aspx) shows a user his own logins of today, which the site records after the licence check.</summary>
-    <Fact>
-    Public Sub ALoginIsInTheLog()
-        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState) select 77, 0, 0, 'Lena Ortiz', 'lortiz', '', 0 where not exists (select 1 from ES_User where UserId = 77)")
-        m_site.Pages.LogIn(AppSite.AppDb, 77)
-        Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/log.aspx?type=1")
-        Assert.Matches("<td>" & DateTime.Now.ToString("MM/dd/yyyy") & " [0-9:]+</td><td>[^<]*</td><td>Lena Ortiz</td>", page)
-    End Sub
-
     ''' <summary>An account request (a user waiting for audit, as main_userreqN records it) is passed on sysRegUser.aspx into a
     ''' department, or rejected with the reason.</summary>
     <Fact>

@@ -14,7 +14,7 @@ Imports ESWeb10.ESWeb10
 ''' unlimited users) and runs the site's own EsWebCore.AfterLogin on it for the rest (as a child login does: without the
 ''' login's log line, whose text res.S00290 is a hidden string). The grid style that ESVbPub.AfterLoginOnUI then leaves
 ''' (publicCls.ReturnStr, which reads its default font name from the hidden res.S00572) is written as it leaves it for a
-''' user with no saved style, less that name; then opens a page in that session.
+''' saved grid style that names its font and keeps the other defaults; then opens a page in that session.
 ''' </summary>
 Public Class PageHost
     Inherits MarshalByRefObject
@@ -64,7 +64,7 @@ Public Class PageHost
         thisConn.feature = 6
         thisConn.un = -1
         EsWebCore.AfterLogin(thisConn, False, ctx.Session, HttpRuntime.AppDomainAppPath & "chart\", False)
-        ctx.Session("GridStyleStructure") = New inc.styleInfo With {.thBgColor = "#c9d7e4", .thbgFontColor = "#000000",
+        ctx.Session("GridStyleStructure") = New inc.styleInfo With {.thBgColor = "#c9d7e4", .thbgFontColor = "#000000", .thbgFontName = "SimSun", .HbgFontName = "SimSun",
             .thbgFontSize = 12, .theight = 24, .HbgColor = "#ffffff", .HbgFontColor = "#000000", .HbgFontSize = 12, .Htheight = 24,
             .thselBgColor = "#c9d7e4", .thoverColor = "#E1E8EF", .thoutColor = "#FFF5D7", .turnColor1 = "white",
             .turnColor2 = "#E1E8EF", .pageSize = 20}

@@ -137,7 +137,8 @@ Public Class PagesBeforeLoginTests
     End Sub
 
     ''' <summary>The pages that use the site's ESVbPub (the notices, another program's link for a new case, the lists behind the
-    ''' login) stop at its hidden column names: its type initializer reads res.S00091, whose key is a hidden string.</summary>
+    ''' login: work items, queries and their export, the main page's menu) stop at its hidden column names: its type
+    ''' initializer reads res.S00091, whose key is a hidden string.</summary>
     <Fact>
     Public Sub ThePagesOnESVbPubStopAtItsHiddenColumnNames()
         Using c = m_site.Client()
