@@ -20,4 +20,90 @@ Public Class AdminTests
         Assert.True(page.Contains(name), page)
         Assert.Matches("errNum\W+54709", m_site.Pages.Open("ESWeb10/ESWeb10/SetESAFPlan.aspx?op=save", "name=" & name & "&sch=0|1|1111111|1|1|08:30|1|0&rtIds=", True))
     End Sub
+
+    ''' <summary>The user page (sysUser.aspx) saves a new user of a department, as the administrator fills it; a user without a name is refused.</summary>
+    <Fact>
+    Public Sub TheAdministratorSavesAUser()
+        Dim login As String = "kfisher" & DateTime.Now.ToString("HHmmssfff")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/sysUser.aspx?deptId=74&deptName=Logistics"
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        For Each radio As String In form.Keys.Where(Function(k) k.StartsWith("rdo")).ToList()
+            form.Remove(radio)
+        Next
+        form("txtLogin") = login
+        form("hidName") = "Kim Fisher"
+        form("txtDept") = "Logistics"
+        form("hidDeptId") = "74"
+        form("selState") = "0"
+        form("btnOk") = "OK"
+        Dim post As Func(Of Dictionary(Of String, String), String) = Function(f) m_site.Pages.Open(url, String.Join("&", f.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Dim answer As String = post(form)
+        Assert.True(m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "' and UserName = 'Kim Fisher' and DeptId = 74") = 1, answer)
+        form("txtLogin") = login & "b"
+        form("hidName") = ""
+        post(form)
+        Assert.Equal(0, m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "b'"))
+    End Sub
+
+    ''' <summary>The role pages list the built-in roles (sysRolesSet.aspx) and a role's members (sysRole.aspx): the administrator in Administrators.</summary>
+    <Fact>
+    Public Sub TheRolesAndTheirMembersAreListed()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Assert.Contains(">Administrators<", m_site.Pages.Open("ESWeb10/ESWeb10/sysRolesSet.aspx"))
+        Dim members As String = m_site.Pages.Open("ESWeb10/ESWeb10/sysRole.aspx?roleId=2&roleName=Administrators")
+        Assert.True(members.Contains(">Admin<"), members)
+    End Sub
+
+    ''' <summary>The log page (log.aspx) shows a user his own logins of today, which the site records after the licence check.</summary>
+    <Fact>
+    Public Sub ALoginIsInTheLog()
+        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState) select 77, 0, 0, 'Lena Ortiz', 'lortiz', '', 0 where not exists (select 1 from ES_User where UserId = 77)")
+        m_site.Pages.LogIn(AppSite.AppDb, 77)
+        Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/log.aspx?type=1")
+        Assert.Matches("<td>" & DateTime.Now.ToString("MM/dd/yyyy") & " [0-9:]+</td><td>[^<]*</td><td>Lena Ortiz</td>", page)
+    End Sub
+
+    ''' <summary>An account request (a user waiting for audit, as main_userreqN records it) is passed on sysRegUser.aspx into a
+    ''' department, or rejected with the reason.</summary>
+    <Fact>
+    Public Sub AnAccountRequestIsPassedOrRejected()
+        m_site.AppSql("delete from ES_User where UserId in (75, 76)")
+        m_site.AppSql("delete from ES_UserRegInfo where UserId in (75, 76)")
+        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState, RegState) values (75, 0, 0, 'Ann Lee', 'alee', '', 3, 1), (76, 0, 0, 'Bob Ray', 'bray', '', 3, 1)")
+        m_site.AppSql("insert into ES_UserRegInfo (UserId, RegTime, UserName, UserLogin, RegState) values (75, localtimestamp, 'Ann Lee', 'alee', 1), (76, localtimestamp, 'Bob Ray', 'bray', 1)")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        For Each audit As String() In {New String() {"75", "rdoPass", ""}, New String() {"76", "rdoNotPass", "Unknown to the staff office"}}
+            Dim url As String = "ESWeb10/ESWeb10/sysRegUser.aspx?userId=" & audit(0) & "&deptId=74&deptName=Logistics"
+            Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+            form("audit") = audit(1)
+            form("txtReason") = audit(2)
+            form("btnOk") = "OK"
+            Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+            Assert.True(answer.Contains("ReturnUsersSet(true)"), answer)
+        Next
+        Assert.Equal(1, m_site.AppRows("select 1 from ES_User where UserId = 75 and RegState = 2 and DeptId = 74"))
+        Assert.Equal(1, m_site.AppRows("select 1 from ES_UserRegInfo where UserId = 76 and RegState = 3 and NoPassReason = 'Unknown to the staff office'"))
+    End Sub
+
+    ''' <summary>The department page (sysDept.aspx) saves a new department under another; a second one of the same number is refused.</summary>
+    <Fact>
+    Public Sub TheAdministratorSavesADepartment()
+        Dim no As String = "D" & DateTime.Now.ToString("HHmmssfff")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/sysDept.aspx?superDeptId=74&superDeptName=Logistics"
+        For Each name As String In {"Inbound", "Outbound"}
+            Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+            form("txtNo") = no
+            form("txtName") = name
+            form("btnOk") = "OK"
+            form.Remove("btnCancel")
+            m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Next
+        Assert.Equal(1, m_site.AppRows("select 1 from ES_Dept where DeptNo = '" & no & "' and DeptName = 'Inbound' and SuperId = 74"))
+        Assert.Equal(0, m_site.AppRows("select 1 from ES_Dept where DeptName = 'Outbound'"))
+    End Sub
 End Class

@@ -4153,3 +4153,28 @@ select distinct d.UserId, d.DeptId
 from ES_UserRole_Dept d
 join ES_Role r on r.RoleId = d.RoleId and r.RoleName = 'Dept Admin'
 ;
+-- ES_v_BOAclUser: a user's grant rows on a business object (a banner, a template, a query …), given to him or to a role
+-- of his in ES_Acl, with the object's name and type (cESBannerRepo.GetAll, cACMgr, cBORepo).
+create or replace view ES_v_BOAclUser as
+select a.ObjId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.C, a.U, a.D, a.Prt, a.SaveLocal, a.Export, a.CreateWord,
+    a.Lock, a.Unlock, a.CanWatchWfProc, b.ObjName, b.ObjType
+from ES_Acl a
+join ES_BO b on b.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+;
+-- ES_v_TmpAclUser_r (cTmpRepo.GetUserAuthData_: what a user may read of a template and do with its cases): his read grants
+-- on the template, given to him or to a role of his.
+create or replace view ES_v_TmpAclUser_r as
+select t.RtId, coalesce(ur.UserId, a.UserId) as UserId, a.R, a.ReadScope, a.PartInProc, a.FillBySub, a.FillBySuper, a.ByFlds,
+    a.ExpSpec, a.HiddenFlds, a.C, a.U, a.D, a.SelfUpd, a.Export, a.ExportList, a.Prt, a.Lock, a.Unlock, a.InitData,
+    a.DeleteDetails, a.InitPic, a.CanWatchWfProc, a.BatchUpd
+from ES_Acl a
+join ES_Tmp t on t.ObjId = a.ObjId
+left join ES_UserRole ur on ur.RoleId = a.RoleId
+where a.R = 1
+;
+-- A task's print settings (cPrjVars' PrtEnabled, PrtReadEnabled), which the data lists read for each case's work item.
+alter table ES_WfTask add column if not exists PrtEnabled int
+;
+alter table ES_WfTask add column if not exists PrtReadEnabled int
+;
