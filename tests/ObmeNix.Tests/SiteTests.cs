@@ -107,5 +107,24 @@ namespace ObmeNix.Tests
             Assert.Contains("App " + granted.RtId, page.Substring(funcs));
             Assert.DoesNotContain("App " + other.RtId, page);
         }
+
+        [Fact]
+        public void TodoSummary_CountsTheUsersWaitingWorkItemsByTask()
+        {
+            var u = site.NewUser("pw-3");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            var t = site.NewTemplate(site.As(u), ref table);
+            int tId = 70000 + t.ObjId;
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "insert into ES_WfTask (TId, RtId, PId, TType, TName) values (" + tId + ", '" + t.RtId + "', 1, 0, 'Approve')");
+            EsDatabase.Exec(dba, "insert into ES_WorkItem (WiId, RcId, TId, State) values ('w" + tId + "a', 'r1', " + tId + ", 0), ('w" + tId + "b', 'r2', " + tId + ", 0), ('w" + tId + "c', 'r3', " + tId + ", 1)");
+            EsDatabase.Exec(dba, "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('w" + tId + "a', " + u.Id + ", 0), ('w" + tId + "b', " + u.Id + ", 1), ('w" + tId + "c', " + u.Id + ", 0)");
+
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("M/TodoSummary");
+            Assert.True(page.StartsWith("200"), page);
+            Assert.Contains("Todolist?taskId=" + tId, page);
+            Assert.Contains("Approve</a> <span class=\"num\">2</span>", page);
+        }
     }
 }

@@ -3874,6 +3874,18 @@ insert into ES_SysId (idName, maxId) select 4, 1 where not exists (select 1 from
 ;
 -- Work items (cProcInstRepo, cWorkItemRepo): State 0 waiting, 1 open, 2 done; the task (ES_WfTask) gives the
 -- template, name and task flags, the case (ES_RepCase) its lock state and last filler.
+-- ES_v_MbTodoNum (TodoNumRepository, the mobile to-do summary): a user's waiting work items counted by task, with those
+-- he has read; the code names no source for IconProp; NULL here.
+create or replace view ES_v_MbTodoNum as
+select t.UserId, k.RtId, m.RtName, w.TId as TaskId, k.TName as TaskName, cast(count(*) as int) as Num,
+    cast(null as varchar) as IconProp, cast(sum(coalesce(t.HaveRead, 0)) as int) as ReadCount
+from ES_WorkItem w
+join ES_WiTodo t on t.WiId = w.WiId
+join ES_WfTask k on k.TId = w.TId
+left join ES_Tmp m on m.RtId = k.RtId
+where w.State = 0
+group by t.UserId, k.RtId, m.RtName, w.TId, k.TName
+;
 -- ES_v_Wi_todo: the code names no source for _todoUserCanDel; NULL here.
 create or replace view ES_v_Wi_todo as
 select k.TName, w.CreByName, w.CreDate, w.WiDesc, w.DlDate, t.UserId as TodoUserId, k.RtId, w.PiId as _piId, w.RcId as _rcId,
