@@ -109,7 +109,7 @@ namespace ObmeNix.Tests
         }
 
         [Fact]
-        public void TodoSummary_CountsTheUsersWaitingWorkItemsByTask()
+        public void TodoSummary_CountsTheUsersWaitingWorkItemsByTask_AndDealingThemStopsAtTheHiddenTaskTables()
         {
             var u = site.NewUser("pw-3");
             Lorsario.Zenvaro.Core.ESRtTable table = null;
@@ -125,6 +125,10 @@ namespace ObmeNix.Tests
             Assert.True(page.StartsWith("200"), page);
             Assert.Contains("Todolist?taskId=" + tId, page);
             Assert.Contains("Approve</a> <span class=\"num\">2</span>", page);
+
+            // Dealing the items (M/DoWis) reads the task's tables through the hidden look-up, which is not in the repo.
+            page = site.Pages.Get("M/DoWis?rtId=" + t.RtId + "&tId=" + tId + "&wiIds=w" + tId + "a&rcIds=r1");
+            Assert.True(page.StartsWith("500") && page.Contains("e4C95TCrIaf4yGe7oL.e6ehhpDAp"), page);
         }
     }
 }
