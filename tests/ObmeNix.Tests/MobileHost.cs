@@ -89,6 +89,10 @@ namespace ObmeNix.Tests
         HttpContext Context(string path, string query, TextWriter output)
         {
             var ctx = new HttpContext(new Browser(path, query, output));
+            // The application instance that hosts the request, as ASP.NET hands it (the controllers read its context).
+            var app = new ObmeNix.MvcApplication();
+            typeof(HttpApplication).GetField("context", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(app, ctx);
+            ctx.ApplicationInstance = app;
             SessionStateUtility.AddHttpSessionStateToContext(ctx, m_session);
             HttpContext.Current = ctx;
             return ctx;

@@ -3,7 +3,9 @@ using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
 using System.Text;
+using CLDBCommon;
 using ES_Tests;
+using Lorsario.Zenvaro.Core;
 using Newtonsoft.Json;
 using Xunit;
 
@@ -84,19 +86,26 @@ namespace ObmeNix.Tests
         readonly Site site;
         public BehindLoginTests(Site site) { this.site = site; }
 
+        /// <summary>A template of user u that is a mobile function ("App " + its id), granted to him (read, create) or not.</summary>
+        cTmp App(ESUser u, bool granted)
+        {
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            cTmp t = site.NewTemplate(site.As(u), ref table);
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "delete from ES_Acl where ObjId = " + t.ObjId);
+            if (granted)
+                EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, R, C) values (" + (90000 + t.ObjId) + ", " + t.ObjId + ", " + u.Id + ", 1, 1)");
+            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable) values (" + (80000 + t.ObjId) + ", 'f', 'App "
+                + t.RtId + "', 0, '" + t.RtId + "', 1)");
+            return t;
+        }
+
         [Fact]
         public void HomePage_ShowsTheAppsGrantedToTheUser_HisRecentOnesFirst()
         {
             var u = site.NewUser("pw-2");
-            Lorsario.Zenvaro.Core.ESRtTable table = null;
-            var granted = site.NewTemplate(site.As(u), ref table);
-            var other = site.NewTemplate(site.As(u), ref table);
-            var dba = site.Dba();
-            EsDatabase.Exec(dba, "delete from ES_Acl where ObjId in (" + granted.ObjId + "," + other.ObjId + ")");
-            EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, R, C) values (" + (90000 + granted.ObjId) + ", " + granted.ObjId + ", " + u.Id + ", 1, 1)");
-            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable) values (" + (80000 + granted.ObjId) + ", 'g', 'App " + granted.RtId + "', 0, '" + granted.RtId + "', 1), ("
-                + (80000 + other.ObjId) + ", 'o', 'App " + other.RtId + "', 0, '" + other.RtId + "', 1)");
-            EsDatabase.Exec(dba, "insert into ES_URecent (UserId, RecType, RecNo, Pk1, RecTime) values (" + u.Id + ", '1', 1, '" + granted.RtId + "', localtimestamp)");
+            cTmp granted = App(u, true), other = App(u, false);
+            EsDatabase.Exec(site.Dba(), "insert into ES_URecent (UserId, RecType, RecNo, Pk1, RecTime) values (" + u.Id + ", '1', 1, '" + granted.RtId + "', localtimestamp)");
 
             site.Pages.LogIn(EsDatabase.AppDb, u.Id);
             string page = site.Pages.Get("M/Main");
@@ -106,6 +115,17 @@ namespace ObmeNix.Tests
             Assert.Contains("App " + granted.RtId, page.Substring(recent, funcs - recent));
             Assert.Contains("App " + granted.RtId, page.Substring(funcs));
             Assert.DoesNotContain("App " + other.RtId, page);
+        }
+
+        [Fact]
+        public void MobileForm_NewCaseStopsAtEsFuncBooksHiddenStrings()
+        {
+            var u = site.NewUser("pw-4");
+            cTmp t = App(u, true);
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("Form/NewForm?rtId=" + t.RtId);
+            // The form opens through ESWeb10's EsFuncBook, whose strings stand behind the absent decoder.
+            Assert.True(page.StartsWith("200") && page.Contains("UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5"), page);
         }
 
         [Fact]
