@@ -94,9 +94,12 @@ namespace ObmeNix.Tests
             var dba = site.Dba();
             EsDatabase.Exec(dba, "delete from ES_Acl where ObjId = " + t.ObjId);
             if (granted)
-                EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, R, C) values (" + (90000 + t.ObjId) + ", " + t.ObjId + ", " + u.Id + ", 1, 1)");
-            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable) values (" + (80000 + t.ObjId) + ", 'f', 'App "
-                + t.RtId + "', 0, '" + t.RtId + "', 1)");
+                EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R, C, U, D, ReadScope) values (" + (90000 + t.ObjId) + ", " + t.ObjId + ", " + u.Id + ", 0, 1, 1, 1, 1, 0)");
+            // Its list, as the designer makes a default one (MbFuncInfoRepository).
+            EsDatabase.Exec(dba, "insert into ES_MbInventoryList (ListId, ShowType, TitleFldId, IconFldId, LocFldId, FldTitlePos, ColNumEachRow) values ("
+                + (60000 + t.ObjId) + ", 0, 0, 0, 0, 1, 1)");
+            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable, ListId) values (" + (80000 + t.ObjId) + ", 'f', 'App "
+                + t.RtId + "', 0, '" + t.RtId + "', 1, " + (60000 + t.ObjId) + ")");
             return t;
         }
 
@@ -115,6 +118,10 @@ namespace ObmeNix.Tests
             Assert.Contains("App " + granted.RtId, page.Substring(recent, funcs - recent));
             Assert.Contains("App " + granted.RtId, page.Substring(funcs));
             Assert.DoesNotContain("App " + other.RtId, page);
+
+            // The app's link opens its list of cases, with the link to a new case.
+            page = site.Pages.Get("Form/FormList?rtId=" + granted.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("Form/NewForm?rtId=" + granted.RtId), page);
         }
 
         [Fact]
@@ -136,7 +143,7 @@ namespace ObmeNix.Tests
             var t = site.NewTemplate(site.As(u), ref table);
             int tId = 70000 + t.ObjId;
             var dba = site.Dba();
-            EsDatabase.Exec(dba, "insert into ES_WfTask (TId, RtId, PId, TType, TName) values (" + tId + ", '" + t.RtId + "', 1, 0, 'Approve')");
+            EsDatabase.Exec(dba, "insert into ES_WfTask (TId, RtId, PId, TType, TName, DelFlag) values (" + tId + ", '" + t.RtId + "', 1, 0, 'Approve', 0)");
             EsDatabase.Exec(dba, "insert into ES_WorkItem (WiId, RcId, TId, State) values ('w" + tId + "a', 'r1', " + tId + ", 0), ('w" + tId + "b', 'r2', " + tId + ", 0), ('w" + tId + "c', 'r3', " + tId + ", 1)");
             EsDatabase.Exec(dba, "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('w" + tId + "a', " + u.Id + ", 0), ('w" + tId + "b', " + u.Id + ", 1), ('w" + tId + "c', " + u.Id + ", 0)");
 
@@ -145,6 +152,8 @@ namespace ObmeNix.Tests
             Assert.True(page.StartsWith("200"), page);
             Assert.Contains("Todolist?taskId=" + tId, page);
             Assert.Contains("Approve</a> <span class=\"num\">2</span>", page);
+            page = site.Pages.Get("M/Todolist?taskId=" + tId + "&rtId=" + t.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("-Approve</h1>"), page);
 
             // Dealing the items (M/DoWis) reads the task's tables through the hidden look-up, which is not in the repo.
             page = site.Pages.Get("M/DoWis?rtId=" + t.RtId + "&tId=" + tId + "&wiIds=w" + tId + "a&rcIds=r1");

@@ -369,12 +369,12 @@ namespace ObmeNix.Controllers
             CESTypeConnState conn = CurrentConnState();
             if (conn.assigned == 0)
             {
-                return View("_LoginErrPage",m_err);
+                return View("_loginErrPage",m_err);
             }
             MbFuncs fList = new MbFuncs(conn);
             if (!fList.GetAll(conn.loginInfo.userId))
             {
-                return View("_LoginErrPage",fList.ErrInfo);
+                return View("_loginErrPage",fList.ErrInfo);
             }
 
             ViewBag.loginFromWx = conn.clientInfo.loginFromApp;
@@ -1003,7 +1003,7 @@ namespace ObmeNix.Controllers
             }
             else
             {
-                return View("_LoginErrPage", taskRepo.ErrInfo);    
+                return View("_loginErrPage", taskRepo.ErrInfo);    
             }
 
             //配置视图

@@ -488,12 +488,14 @@ namespace ObmeNix.Models
             try
             {
                 MbFuncInfo f = new MbFuncInfoRepository(m_st).GetFuncInfoByLinkId(m_sRtId, true);
-                ESRtTableRepo tableRepo = new ESRtTableRepo();
-                tableRepo.Connect(m_st);
-                ESRtTables rtts = tableRepo.GetAll(m_sRtId, true, false, false, false);
-                if (f == null || rtts == null)
+                // The form's tables with what the user may read of them, as a form opens them.
+                cESM esm = new cESM();
+                esm.Connect(m_st);
+                ESRtTables rtts = null;
+                cUserTmpAcl acl = new cUserTmpAcl();
+                if (f == null || !esm.GetBenchTmpTable(ref rtts, ref acl, m_sRtId, m_st.loginInfo.userId, thisConn.m_oUserOption))
                 {
-                    this.SetErr("MbFormList.GetPage: " + (rtts == null ? tableRepo.ErrInfo.ErrDescription : m_sRtId), -1);
+                    this.SetErr("MbFormList.GetPage: " + (f == null ? m_sRtId : esm.ErrDescription), -1);
                     return false;
                 }
                 MbInventoryList oFormList = new MbInventoryListRepository(m_st, f.LinkType == 1).GetOne(f.FormList, rtts);
