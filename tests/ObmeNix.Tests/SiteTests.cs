@@ -7,6 +7,7 @@ using CLDBCommon;
 using ES_Tests;
 using Lorsario.Zenvaro.Core;
 using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace ObmeNix.Tests
@@ -133,6 +134,25 @@ namespace ObmeNix.Tests
             string page = site.Pages.Get("Form/NewForm?rtId=" + t.RtId);
             // The form opens through ESWeb10's EsFuncBook, whose strings stand behind the absent decoder.
             Assert.True(page.StartsWith("200") && page.Contains("UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5"), page);
+        }
+
+        [Fact]
+        public void FormList_PagesTheCasesOfAnApp()
+        {
+            var u = site.NewUser("pw-5");
+            cTmp t = App(u, true);
+            var dba = site.Dba();
+            for (int i = 1; i <= 23; i++)
+                EsDatabase.Exec(dba, "insert into ES_RepCase (RcId, RtId, State, HidState, WiId, LockState, LockDeleteState, LstFiller, FillDate, RcDesc) values ('"
+                    + t.ObjId + "c" + i + "', '" + t.RtId + "', 1, 0, '', 0, 0, " + u.Id + ", localtimestamp, 'case " + i + "')");
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            var first = JObject.Parse(site.Pages.Get("Form/GetPageOfFormList?rtId=" + t.RtId + "&pageNo=1").Split(new[] { '\n' }, 2)[1]);
+            var second = JObject.Parse(site.Pages.Get("Form/GetPageOfFormList?rtId=" + t.RtId + "&pageNo=2").Split(new[] { '\n' }, 2)[1]);
+            Assert.True((int)first["ret"] == 0, first.ToString());
+            Assert.Equal(20, (int)first["itemCount"]);
+            Assert.Equal(3, (int)second["itemCount"]);
+            // Each case opens in the form by its id.
+            Assert.Equal(3, System.Text.RegularExpressions.Regex.Matches((string)second["data"], "rcId=" + t.ObjId + "c[0-9]+").Count);
         }
 
         [Fact]

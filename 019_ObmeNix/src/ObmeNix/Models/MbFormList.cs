@@ -510,12 +510,13 @@ namespace ObmeNix.Models
                     return false;
                 }
                 // The recordset's system columns, under the names this list's row accessors read.
-                var sys = new Dictionary<string, string> { { "_rcId", "Rc_Id" }, { "_wiId", "Wi_Id" }, { "_upd", "Rc_CanUpdate" },
+                // (Named in any case: the database may hand the names back in lower case.)
+                var sys = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase) { { "_rcId", "Rc_Id" }, { "_wiId", "Wi_Id" }, { "_upd", "Rc_CanUpdate" },
                     { "_del", "Rc_CanDelete" }, { "_undo", "Rc_CanUndo" }, { "_canWatchWfProc", "Wi_CanWatchWfProc" } };
                 for (int i = 0; i < rs.fieldCount; i++)
                 {
                     string name = rs.get_fieldName(i);
-                    if (name != "_rowNum" && !sys.ContainsKey(name) && !m_oDt.Flds.ContainsKey(name))
+                    if (!name.Equals("_rowNum", StringComparison.OrdinalIgnoreCase) && !sys.ContainsKey(name) && !m_oDt.Flds.ContainsKey(name))
                         m_oDt.AddField(name, rs.get_fieldType(i));
                 }
                 for (int row = 0; !rs.eof; row++, rs.MoveNext())
@@ -524,7 +525,7 @@ namespace ObmeNix.Models
                     for (int i = 0; i < rs.fieldCount; i++)
                     {
                         string name = rs.get_fieldName(i);
-                        if (name == "_rowNum") continue;
+                        if (name.Equals("_rowNum", StringComparison.OrdinalIgnoreCase)) continue;
                         object v = rs.get_fields(i);
                         if (sys.ContainsKey(name)) { m_oDt.SetFldValue(sys[name], v, row); continue; }
                         m_oDt.SetFldValue(name, v, row, true);
