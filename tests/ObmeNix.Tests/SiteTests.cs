@@ -174,6 +174,8 @@ namespace ObmeNix.Tests
             Assert.Contains("Approve</a> <span class=\"num\">2</span>", page);
             page = site.Pages.Get("M/Todolist?taskId=" + tId + "&rtId=" + t.RtId);
             Assert.True(page.StartsWith("200") && page.Contains("-Approve</h1>"), page);
+            page = site.Pages.Get("M/WiProc?wiId=w" + tId + "a&rtId=" + t.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("<table id=\"steps\">"), page);
 
             // Dealing the items (M/DoWis) reads the task's tables through the hidden look-up, which is not in the repo.
             page = site.Pages.Get("M/DoWis?rtId=" + t.RtId + "&tId=" + tId + "&wiIds=w" + tId + "a&rcIds=r1");
