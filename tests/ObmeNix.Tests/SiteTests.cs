@@ -120,6 +120,11 @@ namespace ObmeNix.Tests
             Assert.Contains("App " + granted.RtId, page.Substring(funcs));
             Assert.DoesNotContain("App " + other.RtId, page);
 
+            // The home page's other pages open: the password change, the applications to change to.
+            Assert.True(site.Pages.Get("M/ChgPwd").Contains("DoChgPwd"));
+            page = site.Pages.Get("M/ShowAppList");
+            Assert.True(page.StartsWith("200") && page.Contains("value=\"" + EsDatabase.AppDb + "\" checked"), page);
+
             // The app's link opens its list of cases, with the link to a new case.
             page = site.Pages.Get("Form/FormList?rtId=" + granted.RtId);
             Assert.True(page.StartsWith("200") && page.Contains("Form/NewForm?rtId=" + granted.RtId), page);
