@@ -3,8 +3,11 @@ using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
 using System.Text;
+using CLDBCommon;
 using ES_Tests;
+using Lorsario.Zenvaro.Core;
 using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace ObmeNix.Tests
@@ -84,19 +87,29 @@ namespace ObmeNix.Tests
         readonly Site site;
         public BehindLoginTests(Site site) { this.site = site; }
 
+        /// <summary>A template of user u that is a mobile function ("App " + its id), granted to him (read, create) or not.</summary>
+        cTmp App(ESUser u, bool granted)
+        {
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            cTmp t = site.NewTemplate(site.As(u), ref table);
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "delete from ES_Acl where ObjId = " + t.ObjId);
+            if (granted)
+                EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R, C, U, D, ReadScope) values (" + (90000 + t.ObjId) + ", " + t.ObjId + ", " + u.Id + ", 0, 1, 1, 1, 1, 0)");
+            // Its list, as the designer makes a default one (MbFuncInfoRepository).
+            EsDatabase.Exec(dba, "insert into ES_MbInventoryList (ListId, ShowType, TitleFldId, IconFldId, LocFldId, FldTitlePos, ColNumEachRow) values ("
+                + (60000 + t.ObjId) + ", 0, 0, 0, 0, 1, 1)");
+            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable, ListId) values (" + (80000 + t.ObjId) + ", 'f', 'App "
+                + t.RtId + "', 0, '" + t.RtId + "', 1, " + (60000 + t.ObjId) + ")");
+            return t;
+        }
+
         [Fact]
         public void HomePage_ShowsTheAppsGrantedToTheUser_HisRecentOnesFirst()
         {
             var u = site.NewUser("pw-2");
-            Lorsario.Zenvaro.Core.ESRtTable table = null;
-            var granted = site.NewTemplate(site.As(u), ref table);
-            var other = site.NewTemplate(site.As(u), ref table);
-            var dba = site.Dba();
-            EsDatabase.Exec(dba, "delete from ES_Acl where ObjId in (" + granted.ObjId + "," + other.ObjId + ")");
-            EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, R, C) values (" + (90000 + granted.ObjId) + ", " + granted.ObjId + ", " + u.Id + ", 1, 1)");
-            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable) values (" + (80000 + granted.ObjId) + ", 'g', 'App " + granted.RtId + "', 0, '" + granted.RtId + "', 1), ("
-                + (80000 + other.ObjId) + ", 'o', 'App " + other.RtId + "', 0, '" + other.RtId + "', 1)");
-            EsDatabase.Exec(dba, "insert into ES_URecent (UserId, RecType, RecNo, Pk1, RecTime) values (" + u.Id + ", '1', 1, '" + granted.RtId + "', localtimestamp)");
+            cTmp granted = App(u, true), other = App(u, false);
+            EsDatabase.Exec(site.Dba(), "insert into ES_URecent (UserId, RecType, RecNo, Pk1, RecTime) values (" + u.Id + ", '1', 1, '" + granted.RtId + "', localtimestamp)");
 
             site.Pages.LogIn(EsDatabase.AppDb, u.Id);
             string page = site.Pages.Get("M/Main");
@@ -106,6 +119,72 @@ namespace ObmeNix.Tests
             Assert.Contains("App " + granted.RtId, page.Substring(recent, funcs - recent));
             Assert.Contains("App " + granted.RtId, page.Substring(funcs));
             Assert.DoesNotContain("App " + other.RtId, page);
+
+            // The home page's other pages open: the password change, the applications to change to.
+            Assert.True(site.Pages.Get("M/ChgPwd").Contains("DoChgPwd"));
+            page = site.Pages.Get("M/ShowAppList");
+            Assert.True(page.StartsWith("200") && page.Contains("value=\"" + EsDatabase.AppDb + "\" checked"), page);
+
+            // The app's link opens its list of cases, with the link to a new case.
+            page = site.Pages.Get("Form/FormList?rtId=" + granted.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("Form/NewForm?rtId=" + granted.RtId), page);
+        }
+
+        [Fact]
+        public void MobileForm_NewCaseStopsAtEsFuncBooksHiddenStrings()
+        {
+            var u = site.NewUser("pw-4");
+            cTmp t = App(u, true);
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("Form/NewForm?rtId=" + t.RtId);
+            // The form opens through ESWeb10's EsFuncBook, whose strings stand behind the absent decoder.
+            Assert.True(page.StartsWith("200") && page.Contains("UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5"), page);
+        }
+
+        [Fact]
+        public void FormList_PagesTheCasesOfAnApp()
+        {
+            var u = site.NewUser("pw-5");
+            cTmp t = App(u, true);
+            var dba = site.Dba();
+            for (int i = 1; i <= 23; i++)
+                EsDatabase.Exec(dba, "insert into ES_RepCase (RcId, RtId, State, HidState, WiId, LockState, LockDeleteState, LstFiller, FillDate, RcDesc) values ('"
+                    + t.ObjId + "c" + i + "', '" + t.RtId + "', 1, 0, '', 0, 0, " + u.Id + ", localtimestamp, 'case " + i + "')");
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            var first = JObject.Parse(site.Pages.Get("Form/GetPageOfFormList?rtId=" + t.RtId + "&pageNo=1").Split(new[] { '\n' }, 2)[1]);
+            var second = JObject.Parse(site.Pages.Get("Form/GetPageOfFormList?rtId=" + t.RtId + "&pageNo=2").Split(new[] { '\n' }, 2)[1]);
+            Assert.True((int)first["ret"] == 0, first.ToString());
+            Assert.Equal(20, (int)first["itemCount"]);
+            Assert.Equal(3, (int)second["itemCount"]);
+            // Each case opens in the form by its id.
+            Assert.Equal(3, System.Text.RegularExpressions.Regex.Matches((string)second["data"], "rcId=" + t.ObjId + "c[0-9]+").Count);
+        }
+
+        [Fact]
+        public void TodoSummary_CountsTheUsersWaitingWorkItemsByTask_AndDealingThemStopsAtTheHiddenTaskTables()
+        {
+            var u = site.NewUser("pw-3");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            var t = site.NewTemplate(site.As(u), ref table);
+            int tId = 70000 + t.ObjId;
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "insert into ES_WfTask (TId, RtId, PId, TType, TName, DelFlag) values (" + tId + ", '" + t.RtId + "', 1, 0, 'Approve', 0)");
+            EsDatabase.Exec(dba, "insert into ES_WorkItem (WiId, RcId, TId, State) values ('w" + tId + "a', 'r1', " + tId + ", 0), ('w" + tId + "b', 'r2', " + tId + ", 0), ('w" + tId + "c', 'r3', " + tId + ", 1)");
+            EsDatabase.Exec(dba, "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('w" + tId + "a', " + u.Id + ", 0), ('w" + tId + "b', " + u.Id + ", 1), ('w" + tId + "c', " + u.Id + ", 0)");
+
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("M/TodoSummary");
+            Assert.True(page.StartsWith("200"), page);
+            Assert.Contains("Todolist?taskId=" + tId, page);
+            Assert.Contains("Approve</a> <span class=\"num\">2</span>", page);
+            page = site.Pages.Get("M/Todolist?taskId=" + tId + "&rtId=" + t.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("-Approve</h1>"), page);
+            page = site.Pages.Get("M/WiProc?wiId=w" + tId + "a&rtId=" + t.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("<table id=\"steps\">"), page);
+
+            // Dealing the items (M/DoWis) reads the task's tables through the hidden look-up, which is not in the repo.
+            page = site.Pages.Get("M/DoWis?rtId=" + t.RtId + "&tId=" + tId + "&wiIds=w" + tId + "a&rcIds=r1");
+            Assert.True(page.StartsWith("500") && page.Contains("e4C95TCrIaf4yGe7oL.e6ehhpDAp"), page);
         }
     }
 }

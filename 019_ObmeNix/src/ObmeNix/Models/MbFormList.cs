@@ -488,12 +488,14 @@ namespace ObmeNix.Models
             try
             {
                 MbFuncInfo f = new MbFuncInfoRepository(m_st).GetFuncInfoByLinkId(m_sRtId, true);
-                ESRtTableRepo tableRepo = new ESRtTableRepo();
-                tableRepo.Connect(m_st);
-                ESRtTables rtts = tableRepo.GetAll(m_sRtId, true, false, false, false);
-                if (f == null || rtts == null)
+                // The form's tables with what the user may read of them, as a form opens them.
+                cESM esm = new cESM();
+                esm.Connect(m_st);
+                ESRtTables rtts = null;
+                cUserTmpAcl acl = new cUserTmpAcl();
+                if (f == null || !esm.GetBenchTmpTable(ref rtts, ref acl, m_sRtId, m_st.loginInfo.userId, thisConn.m_oUserOption))
                 {
-                    this.SetErr("MbFormList.GetPage: " + (rtts == null ? tableRepo.ErrInfo.ErrDescription : m_sRtId), -1);
+                    this.SetErr("MbFormList.GetPage: " + (f == null ? m_sRtId : esm.ErrDescription), -1);
                     return false;
                 }
                 MbInventoryList oFormList = new MbInventoryListRepository(m_st, f.LinkType == 1).GetOne(f.FormList, rtts);
@@ -508,12 +510,13 @@ namespace ObmeNix.Models
                     return false;
                 }
                 // The recordset's system columns, under the names this list's row accessors read.
-                var sys = new Dictionary<string, string> { { "_rcId", "Rc_Id" }, { "_wiId", "Wi_Id" }, { "_upd", "Rc_CanUpdate" },
+                // (Named in any case: the database may hand the names back in lower case.)
+                var sys = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase) { { "_rcId", "Rc_Id" }, { "_wiId", "Wi_Id" }, { "_upd", "Rc_CanUpdate" },
                     { "_del", "Rc_CanDelete" }, { "_undo", "Rc_CanUndo" }, { "_canWatchWfProc", "Wi_CanWatchWfProc" } };
                 for (int i = 0; i < rs.fieldCount; i++)
                 {
                     string name = rs.get_fieldName(i);
-                    if (name != "_rowNum" && !sys.ContainsKey(name) && !m_oDt.Flds.ContainsKey(name))
+                    if (!name.Equals("_rowNum", StringComparison.OrdinalIgnoreCase) && !sys.ContainsKey(name) && !m_oDt.Flds.ContainsKey(name))
                         m_oDt.AddField(name, rs.get_fieldType(i));
                 }
                 for (int row = 0; !rs.eof; row++, rs.MoveNext())
@@ -522,7 +525,7 @@ namespace ObmeNix.Models
                     for (int i = 0; i < rs.fieldCount; i++)
                     {
                         string name = rs.get_fieldName(i);
-                        if (name == "_rowNum") continue;
+                        if (name.Equals("_rowNum", StringComparison.OrdinalIgnoreCase)) continue;
                         object v = rs.get_fields(i);
                         if (sys.ContainsKey(name)) { m_oDt.SetFldValue(sys[name], v, row); continue; }
                         m_oDt.SetFldValue(name, v, row, true);
