@@ -300,6 +300,17 @@ Friend Module CaseBookConst
     ''' the core's cESM.CreBarcode reads them.</summary>
     Friend Const es_SymbolO As String = ";"
     Friend Const es_SymbolS As String = ":"
+    ''' <summary>The case book's tables and fields by key: a table "ESTAB_" and its id (XlTable.TabId), a field "fld" and
+    ''' its id (XlCaseBook.2 and .13 look them up so).</summary>
+    Friend Const t_RUL As String = "ESTAB_"
+    Friend Const f_RUL As String = "fld"
+    Friend Const gcCstPreTabField As String = f_RUL
+    ''' <summary>The local tables of a case, comma-joined as F_delLocalTabBykk's list ("表名 ,间隔").</summary>
+    Friend Const C_STR_LINK_OR As String = ","
+    Friend Const C_STR_LINK_DOU As String = ","
+    ''' <summary>Where ExpandTable0 inserts: rows below ("r") or columns to the right ("c"), as Print_expandTp passes them.</summary>
+    Friend Const gcBELOW As String = "r"
+    Friend Const gcRIGHTER As String = "c"
 End Module
 
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book

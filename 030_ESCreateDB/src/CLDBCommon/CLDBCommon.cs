@@ -383,7 +383,7 @@ namespace CLDBCommon
         t_Sign = stdSignature,
         // VeltaVia's facade: every type (no type filter), and the kinds of pop-up a field's standard opens.
         AllStdType = unknown,
-        EnumTree = stdTree, EnumList = stdList, EnumInfo = stdInfoCollection, EnumSign = stdSignature,
+        EnumTree = stdTree, EnumList = stdList, EnumInfo = stdInfoCollection, EnumSign = stdSignature, Sign = stdSignature,
         // VeltaVia's dictionary and field-standard dialogs' names
         StdType_List = stdList, StdType_Enum = stdDropdown, StdType_2DBarcode = std2dBarcode, StdType_InfoCollection = stdInfoCollection, StdType_Signature = stdSignature, StdType_SeriaNumber = stdAutoId, EsActSignatureStd = stdSignature, EsAutoIdStd = stdAutoId, EsIdStd = stdAutoId, EsCardRdrStd = stdInfoCollection, EsDropDownStd = stdDropdown, EsListStd = stdList, EsUseTypeStd = std2dBarcode, cesCodeStd = stdDropdown, cesTreeStd = stdTree, cesListStd = stdList, cesSignature = stdSignature, cesInfoCollection = stdInfoCollection, cesUnknown = unknown, cCEUnknown = unknown, Undefined = unknown, AutoId = stdAutoId, cstSTTree = stdTree, enumAutoIdGen = stdAutoId,
         // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
