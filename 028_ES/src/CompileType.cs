@@ -654,6 +654,8 @@ public enum CESEnum_KeyName : int {
     // VeltaVia's dialogs: by id (the primary key) or by number
     ById = esById, CESKN_Id = esById, ByPrimaryKey = esById, No = esByNo,
     ecKN_Id = esById, // ObmeNix's spelling
+    // VeltaVia's facade
+    eId = esById,
 }
 public enum CESEnum_LineCap : int {
     None = 0,
@@ -808,6 +810,8 @@ public enum CESEnum_PromptPrint : int {
     noneAutoPrint = SaveNoPrint,
     // the template properties (frmDgn_TmpProp): no print prompt, print one, print the chosen
     None = SaveNoPrint, ESPPND = SaveNoPrint, PrintOneIfPointed = SaveExcelPrint, PrintJBIfPointed = SaveDefPrint,
+    // VeltaVia's facade: print on save through Excel (CasePrint's useExcelPrint)
+    eCurrentNODE = SaveExcelPrint,
 }
 public enum CESEnum_ProtectType : int {
     noProtect = 0,
@@ -818,6 +822,8 @@ public enum CESEnum_ProtectType : int {
     PartProtect = protectPartial,
     // the template properties (frmDgn_TmpProp): all, none, part
     ESPTFL = protectAll, ESPTND = noProtect, ESPTPT = protectPartial, ProtectSome = protectPartial,
+    // VeltaVia's case book: the whole book (its sheet ids ':0'), or nothing (the formula lock is then dropped, as it needs protection)
+    AllWorkBook = protectAll, NothingExpectChart = noProtect,
 }
 /// <summary>
 /// The numbers identify stored password formats, so keep existing values unchanged or saved
@@ -841,6 +847,8 @@ public enum CESEnum_RtnTypeOnFpMatched : int {
     kRtnConst = 2,
     // VeltaVia's frmDgn_FldProp, in the same order.
     None = kRtnUserName, IDKey = kRtnUserLogin, Content = kRtnConst,
+    // VeltaVia's case book
+    fixedValue = kRtnConst,
 }
 public enum CESEnum_RuleQryStopCondJudgeAt : int {
     AfterExec = 0,
@@ -857,6 +865,8 @@ public enum CESEnum_ScopeOfFpMatch : int {
     // VeltaVia's frmDgn_FldProp (its options login, all, to do, field).
     ChkScopeFPHand = kUserOnThisSession, ChkScopeAll = kUsersCanLoginWithFp, ChkScopeDealWith = kUsersThisWiTodo,
     ChkScopeFldMean = kUsersInFldScope,
+    // VeltaVia's case book: the work item's users (all users once no workflow runs), all who may log in with a fingerprint, the field's scope
+    workFlow = kUsersThisWiTodo, all = kUsersCanLoginWithFp, byFld = kUsersInFldScope,
 }
 public enum CESEnum_ShowDoneWi : int {
     all = 0,
@@ -1164,6 +1174,8 @@ public enum CESEnum_SysId : int {
     ES_DataTable = SysIdDtId, ES_DataField = SysIdFldId, DashBoard = SysIdObjId,
     None = none, // ObmeNix's spelling
     cse_Master = none, // ObmeNix's spelling: a query field of no system id
+    // VeltaVia's facade: a new picture's number
+    V_P = SysIdPicNo,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,
@@ -1283,6 +1295,8 @@ public enum CESEnum_TabStyle : int {
     CellTab = simple,
     // BaseBook.17's spelling.
     stROW = byRow,
+    // VeltaVia's case book: tables extending by rows or by columns
+    rows = byRow, cols = byCol,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,

@@ -361,6 +361,8 @@ namespace CommonLib
         parallel,
         CoMustRetCoHoldOn = parallel,
         step_not_leaveword = Exclusive,
+        // VeltaVia's facade
+        eWftcConcurrent = parallel,
     }
 
     public enum CESEnum_DBCheckType
@@ -481,6 +483,8 @@ namespace CommonLib
         // the field standard dialog's barcode use (frmDgn_FldStds)
         CESU_2dBarcode = kUseTypeIsEncode,
         Idcard = kUseTypeIsDecode, None = kUseTypeUnknow, // ObmeNix's spellings (an ID card's barcode is read)
+        // VeltaVia's facade: a barcode that collects (scans) data
+        Collor = kUseTypeIsDecode,
     }
 
     /// <summary>

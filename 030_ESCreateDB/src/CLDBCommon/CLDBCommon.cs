@@ -418,6 +418,8 @@ namespace CLDBCommon
         minute = tuMinute,
         // VeltaVia's dialogs
         Hour = tuHour, TimeUnit_Hour = tuHour, TimeUnit_Min = tuMinute,
+        // VeltaVia's case book: a timed save's or query's interval in minutes
+        eut_Minute = tuMinute,
 }
 
     public enum CESEnum_UserContentType

@@ -335,6 +335,8 @@ namespace ESBasic.RuleConfigExp
         QryOnly = eAciR,
         ReadRuleOp = eAciC,
         CanHaveReadOp = eAciU,
+        // VeltaVia's facade: the rights it asks of a linked template for its row's update and create marks (linkRtAciU, linkRtAciC)
+        accessSel = eAciU, accessIns = eAciC,
     }
 
     public enum Enum_TransType
@@ -362,6 +364,8 @@ namespace ESBasic.RuleConfigExp
         // EsFuncBook.NewCase's spelling.
         Car = eRecTmpOpen,
         Qry = eRecQryOpen, // ObmeNix's spelling
+        // VeltaVia's facade: a template opened in design (TmpOpen_)
+        URecType_Tmp = eRecTmpOpen,
     }
 
     public enum Enum_esExpUseFor
@@ -433,6 +437,8 @@ namespace ESBasic.RuleConfigExp
         // EsFuncBook's spellings.
         新建 = eFill_New,
         修改 = eFill_Upd,
+        // VeltaVia's case book: the query rules of a new, a read-only and a modified case
+        esro_Add = eFill_New, esro_Modify = eFill_Upd, qryOnNew = eFill_New, qryOnReadOnly = eFill_ReadOnly, qryOnModify = eFill_Upd,
     }
 
     /// <summary>
