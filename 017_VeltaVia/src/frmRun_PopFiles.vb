@@ -103,8 +103,8 @@ Public Class frmRun_PopFiles
             ' A hidden zero-width first column makes Path index 1 and Name index 2, matching
             ' CESEnum_Col.
             .AddCol("", 0)
-            .AddCol(LoadResString(iStr:="Path"), 180, Ocx11.MyGrid.CESEnum_GridColEditStyle.PopButton)
-            .AddCol(LoadResString(iStr:="Name"), 100)
+            .AddCol(LoadResString("Path"), 180, Ocx11.MyGrid.CESEnum_GridColEditStyle.PopButton)
+            .AddCol(LoadResString("Name"), 100)
             .RowCount = 0
             .ChkMultiSelect = True
         End With
