@@ -323,3 +323,11 @@ Friend NotInheritable Class Lan
         Return ResourceControl.LoadResString(word, word)
     End Function
 End Class
+
+''' <summary>The rule input dialog's lists (frmRun_RuleInput), as the core's cRuleAgent writes and reads them: the inputs
+''' a rule asks for, "desc:basetype,desc:basetype" (getInputVar), and the values given back, "desc:value,…" (InputVar).</summary>
+Friend Module RuleInputMarks
+    Friend Const SSTR_MARK_INPUTS As String = ","
+    Friend Const SSTR_MARK_INPUTS_ITEMATTR As String = ":"
+    Friend Const SSTR_MARK_INPUTSITEM As String = ":"
+End Module
