@@ -561,7 +561,7 @@ ErrHand:
         Dim strHour As String
         Dim strSecond As String
         Dim valueArr(,) As String
-        Dim myMutiHashTable As Collections.Hashtable
+        Dim myMutiHashTable As System.Collections.Hashtable
         Dim tem As Integer
         Dim num As Integer
 
@@ -572,7 +572,7 @@ ErrHand:
         Dim md5Str As String = g_oOperator.Field(OprFld.OpId)
         oActF = oXlBook.ActF
         oActT = oXlBook.ActT
-        myMutiHashTable = New Collections.Hashtable
+        myMutiHashTable = New System.Collections.Hashtable
 
         m_bShowDialog = True
         Dim strPath As String

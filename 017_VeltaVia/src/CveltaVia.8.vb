@@ -98,7 +98,7 @@ Partial Public Class CveltaVia
                     ' m_bShowDialog is True only while the choice dialog is open.
                     m_bShowDialog = True
                     TmpSaveChoice(sRtName, bNeedSave,
-                                  XlVersion,
+                                  AppInstance.XlVersion,
                                   sNote, bIsSave, sTmpName,
                                   bDM, eFileFormat, eSaveChoice)
                     m_bShowDialog = False
@@ -127,7 +127,7 @@ Partial Public Class CveltaVia
                                     sWarn &= LoadResString(gc_IDS_TMP_AUTH_FAIL_FAIL, gc_bTRUE)
                                 End If
                                 If Len(sUser) > 0 Then
-                                    sWarn &= ErrMsg(24573, sUser)
+                                    sWarn &= ErrorControl.ErrMsg(24573, sUser)
                                 End If
                                 EchoMsgInExcel(sWarn, MessageBoxIcon.Exclamation)
                                 Exit Sub
@@ -209,7 +209,7 @@ Partial Public Class CveltaVia
             Case 0
                 sFilter = LoadResString(gc_IDS_EXCEL_FILE_FILTER)
             Case 2
-                If XlVersion <= 11 Then
+                If AppInstance.XlVersion <= 11 Then
                     sFilter = LoadResString(gc_IDS_EXCEL_95_FILE_FILTER)
                 Else
                     sFilter = LoadResString(gc_IDS_EXCEL_97_FILE_FILTER)
@@ -217,7 +217,7 @@ Partial Public Class CveltaVia
             Case 3
                 sFilter = LoadResString(gc_IDS_EXCEL_97_95_FILE_FILTER)
             Case Else
-                If XlVersion <= 11 Then
+                If AppInstance.XlVersion <= 11 Then
                     sFilter = LoadResString(gc_IDS_XLS_MODEL_FILE_FILTER)
                 Else
                     sFilter = LoadResString(gc_IDS_XLT_MODEL_FILE_FILTER)

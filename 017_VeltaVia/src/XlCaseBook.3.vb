@@ -259,7 +259,7 @@ Partial Friend Class XlCaseBook
             ' Switch takes the first true pair, so a new case gets qryOnNew even when
             ' read-only; the Auditing suffix is appended only when the case was temporarily
             ' saved.
-            GetQryRules(Switch(m_bIsNew, Enum_esRuleOp.qryOnNew, m_bReadOnly, Enum_esRuleOp.qryOnReadOnly, _
+            GetQryRules(Interaction.Switch(m_bIsNew, Enum_esRuleOp.qryOnNew, m_bReadOnly, Enum_esRuleOp.qryOnReadOnly, _
                                True, Enum_esRuleOp.qryOnModify & IIf(m_bWiIsTempSaved, CESEnum_CaseStatus.Auditing, "")))
             If Len(changedFlds) > 0 Then  '表示手动更新过，或者是通过文件更新过数据，都是通过手动
                 GetTriggerRulesOnFlds(changedFlds, oBeforeShowChanged, sBeforeShowChanged, oAfterShowChanged, sAfterShowChanged)

@@ -55,6 +55,16 @@ public static class xlFunc
 }
 
     /// <summary>
+    /// The form VeltaVia's case book and facade call: the error, if any, in errMsg.
+    /// </summary>
+    public static bool rngBound(string rng, ref int r1, ref int c1, ref int r2, ref int c2, ref string errMsg)
+    {
+        bool ok = rngBound(rng, ref r1, ref c1, ref r2, ref c2);
+        errMsg = xlFunc.errMsg;
+        return ok;
+    }
+
+    /// <summary>
     /// '$' is dropped. Letters before the first digit form the column and the rest is the row. Only
     /// the upper row limit is checked, so row 0 passes.
     /// </summary>
