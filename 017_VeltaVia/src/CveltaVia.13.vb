@@ -378,7 +378,7 @@ ErrorHandler:
             m_bShowDialog = False
 
             If Not bRet Then Exit Sub
-            NewCase(strRtId, strRtName, True)
+            NewCase(strRtId, strRtName, True, "", False, True, "", Nothing, -1)
         Catch ex As Exception
 
         End Try

@@ -195,7 +195,7 @@ Partial Public Class CveltaVia
 
 
     Private Sub TmpAuth(ByVal rtId As String, ByVal rtName As String)
-        TmpProp(rtId, rtName, 2)
+        CMControl.TmpProp(rtId, rtName, 2)
     End Sub
 
     Private Function SaveLocal(ByVal fileFormat As Integer) As String

@@ -38,12 +38,12 @@ Partial Friend Class XlCaseBook
         Dim fld As XlField = m_oActF
         Dim tab As XlTable = m_oActT
         Dim rtf As ESRtField
-        Dim oFp As EsFpCore
+        Dim oFp As ESFpCore.EsFpCore
         Dim sTrigFlds, sTrigTabs As String
         Dim sValue As String = String.Empty
 
         rtf = m_oTabs.ItemById(tab.TabId).Fields.ItemById(fld.fldId)
-        oFp = New EsFpCore
+        oFp = New ESFpCore.EsFpCore
 
         Dim sOldValue As String
         Dim sFpTmps As String

@@ -22,7 +22,7 @@ Partial Friend Class XlCaseBook : Inherits XlBook
         Public Sub bp(ByVal a0 As Object)
             ' The argument a0 is ignored. The delegate's Invoke runs bq synchronously on the
             ' calling thread, so bj, bk, bl, bn and bo must all be set before bp is called.
-            Dim d As New ab(AddressOf bq)
+            Dim d As New Action(AddressOf bq)
             d.Invoke()
         End Sub
 
