@@ -63,7 +63,7 @@ Partial Public Class CveltaVia
         If Not roCurrSPPrintProp Is Nothing Then roCurrSPPrintProp = roCurrSPPrintProp.CloneNode(True)
 
         m_bShowDialog = True
-        If ESCore3.CesControl.ShowPropSetup(oTmpBook.RtId, g_oOperator.Org, CStr(nSh), which, roPrintProp, roCurrSPPrintProp, bPaperChanged) = True Then '以某个sheet的当前配置为影子
+        If CesControl.ShowPropSetup(oTmpBook.RtId, g_oOperator.Org, CStr(nSh), which, roPrintProp, roCurrSPPrintProp, bPaperChanged) = True Then '以某个sheet的当前配置为影子
             '改动了当前sheet的页面配置，就执行Excel页面设置
             RefreshExcelPageSetup(roPrintProp.SelectSingleNode(gCstNdTmp_Print_Prop_Saxage & CStr(nSh) & gCstNdTmp_Print_Prop_Tail), bPaperChanged)
         End If

@@ -371,7 +371,7 @@ Error_Handle:
                     g_oEMnew.ErrDescription)
             End If
             '还需要检查是否在AutoId目录(消息分发队列)中加锁，去掉加锁
-            Dim auPro As New ESAutoId.ESStdAutoIdRepo()
+            Dim auPro As New ESStdAutoIdRepo()
             auPro.Connect(g_newConnState, "", "")
 
             ' Releases the lock this session holds on the case in the AutoId dispatch queue. It is

@@ -88,7 +88,7 @@ Partial Public Class CveltaVia
                     Dim sTmpName As String
                     Dim bIsSave As Boolean, bDM As Boolean
                     Dim sNote As String
-                    Dim eSaveChoice As ESCore.Enum_ESCBase.CESEnum_SaveChoice
+                    Dim eSaveChoice As Enum_ESCBase.CESEnum_SaveChoice
                     Dim eFileFormat As CESEnum_fileFormat
 
 

@@ -265,7 +265,7 @@ L1:
     End Sub
 
     Friend Sub InitForRule()
-        Dim buff As New ESCommonClass.CESType_FilterRule
+        Dim buff As New CESType_FilterRule
 
         buff.rtIds = m_sRtId
         buff.RuleType = CStr(0)

@@ -284,7 +284,7 @@ Partial Friend Class XlCaseBook
 
         m_oTmpProp = Me.InstanceTmp_.Prop
         m_bQryOnly = Me.InstanceTmp_.QryOnly
-        m_iFileFormat = CType(Me.InstanceTmp_.FileFormat, ESCore.FileFormat.CESEnum_fileFormat)
+        m_iFileFormat = CType(Me.InstanceTmp_.FileFormat, CESEnum_fileFormat)
 
         ' The global template password is used only when the template has none of its own.
         If m_oTmpProp.ProtectPwd = "" And g_sTmpPwd <> "" Then

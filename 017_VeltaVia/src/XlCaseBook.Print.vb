@@ -183,7 +183,7 @@ L2:
     ''' </summary>
     Friend Sub SetPrintTime()
         Try
-            Dim oCaseRepos As New ESRepos.cRepCaseRepo
+            Dim oCaseRepos As New cRepCaseRepo
             oCaseRepos.Connect(g_newConnState, "", "")
             If Not oCaseRepos.setPrintTime(Me.m_sRcId) Then
                 Err.Raise(oCaseRepos.ErrNumber, , oCaseRepos.ErrDescription)
