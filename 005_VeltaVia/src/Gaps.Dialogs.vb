@@ -331,3 +331,15 @@ Friend Module RuleInputMarks
     Friend Const SSTR_MARK_INPUTS_ITEMATTR As String = ":"
     Friend Const SSTR_MARK_INPUTSITEM As String = ":"
 End Module
+
+''' <summary>A list standard's fill spec (ESRtField.ListFill): "listCol->targetFldId" items, comma-joined, a list
+''' column with an optional ":flag", as the core's ESTmpWordRepo and ESWeb10's list pop-up read it; the facade and the
+''' list pop-up split it by these names.</summary>
+Friend Module ListFillMarks
+    Friend Const REC_SEPARATE As String = ","
+    Friend Const FLDITM_SEPARATE As String = "->"
+    Friend Const FLDVAL_SEPARATE As String = ":"
+    Friend Const gc_sSubFldSplitFlag As String = REC_SEPARATE
+    Friend Const gc_sIDSplitFlag As String = FLDITM_SEPARATE
+    Friend Const gc_sFldSplitFlag As String = FLDITM_SEPARATE
+End Module
