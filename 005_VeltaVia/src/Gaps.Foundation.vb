@@ -311,6 +311,9 @@ Friend Module CaseBookConst
     ''' <summary>Where ExpandTable0 inserts: rows below ("r") or columns to the right ("c"), as Print_expandTp passes them.</summary>
     Friend Const gcBELOW As String = "r"
     Friend Const gcRIGHTER As String = "c"
+    ''' <summary>Where the case book's errors happened: its module, and ExecTimeQry (its timed query).</summary>
+    Friend Const cModName As String = "XlCaseBook"
+    Friend Const cProcExecTimeQry As String = "ExecTimeQry"
 End Module
 
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
