@@ -276,7 +276,7 @@ Partial Public Class CveltaVia
 
         g_oOperator.DealMsoItem(bkType)
 
-        g_oOperator.HideExcelUI(HideHead, HideGridline, HideEditBox)
+        g_oOperator.HideExcelUI(g_oHome.HideHead, g_oHome.HideGridline, g_oHome.HideEditBox)
 
         ' During opening, the selection refresh is skipped here and run later by the ribbon.
         If bkType = CESEnum_BookType.BkCase AndAlso Not onOpening Then   '文件打开过程中，到ComRibbion中再执行命令
