@@ -316,6 +316,13 @@ Friend Module CaseBookConst
     Friend Const cProcExecTimeQry As String = "ExecTimeQry"
 End Module
 
+''' <summary>The rules the facade lists for running by hand: query rules run manually and update rules run manually (the
+''' core's rule operations; the case book loads the latter by Op 4).</summary>
+Friend Enum CESEnum_RuleDefine
+    EXECMANUAL = Enum_esRuleOp.eFill_Manual
+    EXEC_UPDMASTER = Enum_esRuleOp.eUpd_Manual
+End Enum
+
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
 ''' protection).</summary>
 Friend NotInheritable Class ConstMark

@@ -53,6 +53,10 @@ Enum esPropName
     ePaperUnit = ePaperSizeUnit
     ePrintRowHeight = eRefreshHeight
     ePrintZoom = eZoom
+    ' The case book's names for a paper's orientation and size (XlCaseBook.26).
+    PropName_Orientation = eOrientation
+    PropName_PaperWidth = ePaperWidth
+    PropName_PaperHeight = ePaperHeight
 End Enum
 ''' <summary>The separator of the four margins ("10|20|10|20", as ESBasePrint reads them).</summary>
 Class esDelimiter

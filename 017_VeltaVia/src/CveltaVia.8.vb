@@ -97,7 +97,7 @@ Partial Public Class CveltaVia
                     eFileFormat = xlBook.FileFormat
                     ' m_bShowDialog is True only while the choice dialog is open.
                     m_bShowDialog = True
-                    TmpSaveChoice(sRtName, bNeedSave,
+                    CMControl.TmpSaveChoice(sRtName, bNeedSave,
                                   AppInstance.XlVersion,
                                   sNote, bIsSave, sTmpName,
                                   bDM, eFileFormat, eSaveChoice)
