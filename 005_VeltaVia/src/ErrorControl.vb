@@ -3,6 +3,11 @@
 ''' </summary>
 Public Class ErrorControl
 
+    ''' <summary>Sets an error on errInfo, as the case book reports its own (026's copy of this class holds it too).</summary>
+    Public Shared Sub AssignErr(errInfo As CesError, errNumber As Integer, errPara As String, errSource As String)
+        errInfo.SetError(errNumber, errPara, errSource)
+    End Sub
+
     Public Shared Function EchoError(errNumber As Integer, Optional errDesc As String = "", Optional errSource As String = "", Optional notLogout As Boolean = True, Optional hwnd As Integer = 0) As Boolean
         Dim frm As New frmPub_EchoError()
         frm.ShowAndReturn(errNumber, errDesc, errSource)
