@@ -328,3 +328,10 @@ End Enum
 Friend NotInheritable Class ConstMark
     Friend Const Mark_AllSheetsAreLocked As String = ":0"
 End Class
+
+''' <summary>The kinds of a sheet's shapes that the case book's print copies (an OLE control, a picture), as the EsWeb
+''' site's CESShapeType numbers them.</summary>
+Friend Enum CESShapeType
+    CESOLEControlObject = 12
+    CESPicture = 13
+End Enum
