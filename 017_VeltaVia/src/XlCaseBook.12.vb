@@ -316,7 +316,7 @@ Partial Class XlCaseBook
                 Call m_oOperator.SetXlItemProperty(oXlFld.sheetId, oXlFld.Rng.r1, oXlFld.Rng.r2, oXlFld.Rng.c1, oXlFld.Rng.c2, oXlTab.Style = CESEnum_TabStyle.simple)
                 oXlFld.CtlType = CESxlEnum_ctlType.eXlHidden
                 ' Only photo fields are recorded in m_sHiddenFlds.
-                If oXlFld.BaseType = ESCore2.CESEnum_BaseType.eBTPhoto Then
+                If oXlFld.BaseType = CESEnum_BaseType.Photo Then
                     PubFunc.AppItemToList(vTabFld(j), Me.m_sHiddenFlds, C_STR_LINK_DOU, False)
                 End If
 
