@@ -300,10 +300,38 @@ Friend Module CaseBookConst
     ''' the core's cESM.CreBarcode reads them.</summary>
     Friend Const es_SymbolO As String = ";"
     Friend Const es_SymbolS As String = ":"
+    ''' <summary>The case book's tables and fields by key: a table "ESTAB_" and its id (XlTable.TabId), a field "fld" and
+    ''' its id (XlCaseBook.2 and .13 look them up so).</summary>
+    Friend Const t_RUL As String = "ESTAB_"
+    Friend Const f_RUL As String = "fld"
+    Friend Const gcCstPreTabField As String = f_RUL
+    ''' <summary>The local tables of a case, comma-joined as F_delLocalTabBykk's list ("表名 ,间隔").</summary>
+    Friend Const C_STR_LINK_OR As String = ","
+    Friend Const C_STR_LINK_DOU As String = ","
+    ''' <summary>Where ExpandTable0 inserts: rows below ("r") or columns to the right ("c"), as Print_expandTp passes them.</summary>
+    Friend Const gcBELOW As String = "r"
+    Friend Const gcRIGHTER As String = "c"
+    ''' <summary>Where the case book's errors happened: its module, and ExecTimeQry (its timed query).</summary>
+    Friend Const cModName As String = "XlCaseBook"
+    Friend Const cProcExecTimeQry As String = "ExecTimeQry"
 End Module
+
+''' <summary>The rules the facade lists for running by hand: query rules run manually and update rules run manually (the
+''' core's rule operations; the case book loads the latter by Op 4).</summary>
+Friend Enum CESEnum_RuleDefine
+    EXECMANUAL = Enum_esRuleOp.eFill_Manual
+    EXEC_UPDMASTER = Enum_esRuleOp.eUpd_Manual
+End Enum
 
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
 ''' protection).</summary>
 Friend NotInheritable Class ConstMark
     Friend Const Mark_AllSheetsAreLocked As String = ":0"
 End Class
+
+''' <summary>The kinds of a sheet's shapes that the case book's print copies (an OLE control, a picture), as the EsWeb
+''' site's CESShapeType numbers them.</summary>
+Friend Enum CESShapeType
+    CESOLEControlObject = 12
+    CESPicture = 13
+End Enum
