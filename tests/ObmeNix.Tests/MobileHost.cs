@@ -15,7 +15,8 @@ namespace ObmeNix.Tests
     /// The site's pages behind the login, which the licence check refuses here: an ASP.NET application domain of the
     /// site's copy (ApplicationHost) with the site's routes, whose session holds what a login past the check leaves. The
     /// user's connection state is made as the core's GetInitConn hands it, with the user's flags and the licence's
-    /// answer (feature 6), and the site's own EsWebCore.AfterLogin stores the rest (the connection under "conn"); then
+    /// answer (feature 6), and the site's own EsWebCore.AfterLogin stores the rest (the connection under "conn"), as a
+    /// child login does: without the login's log line, whose text res.S00290 is a hidden string; then
     /// each request goes through the site's routes to its controller in that session.
     /// </summary>
     public class MobileHost : MarshalByRefObject
@@ -58,7 +59,7 @@ namespace ObmeNix.Tests
             st.loginInfo.feature = 6;
             var conn = new connInfo { loginType = CESEnum_LoginType.web, m_stateForEsCore3 = st, clnVersion = "", feature = 6, un = -1 };
             ObmeNix.Models.LoginInfo.feature = 6;
-            EsWebCore.AfterLogin(ref conn, true, ctx.Session, HttpRuntime.AppDomainAppPath + "pic/", false);
+            EsWebCore.AfterLogin(ref conn, false, ctx.Session, HttpRuntime.AppDomainAppPath + "pic/", false);
             ctx.Session["needChangePwd"] = false;
         }
 
