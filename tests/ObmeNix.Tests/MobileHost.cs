@@ -22,6 +22,7 @@ namespace ObmeNix.Tests
     public class MobileHost : MarshalByRefObject
     {
         HttpSessionStateContainer m_session;
+        System.Security.Principal.IPrincipal m_user;
 
         /// <summary>Starts the application domain of the site at root (its bin holds this assembly, see Site).</summary>
         public static MobileHost Start(string root)
@@ -61,6 +62,9 @@ namespace ObmeNix.Tests
             ObmeNix.Models.LoginInfo.feature = 6;
             EsWebCore.AfterLogin(ref conn, false, ctx.Session, HttpRuntime.AppDomainAppPath + "pic/", false);
             ctx.Session["needChangePwd"] = false;
+            // An administrator's or designer's web login also signs him in by forms (HomeController.Index), which the
+            // administration pages ([Authorize]) ask for.
+            m_user = u.IsAdministrator || u.IsDesigner ? new System.Security.Principal.GenericPrincipal(new System.Security.Principal.GenericIdentity(u.Login, "Forms"), new string[0]) : null;
         }
 
         /// <summary>A GET of url (path and query from the web root) in the session: the status code, a new line and the answer.</summary>
@@ -95,6 +99,7 @@ namespace ObmeNix.Tests
             typeof(HttpApplication).GetField("context", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(app, ctx);
             ctx.ApplicationInstance = app;
             SessionStateUtility.AddHttpSessionStateToContext(ctx, m_session);
+            if (m_user != null) ctx.User = m_user;
             HttpContext.Current = ctx;
             return ctx;
         }

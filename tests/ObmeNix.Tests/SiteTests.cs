@@ -186,5 +186,23 @@ namespace ObmeNix.Tests
             page = site.Pages.Get("M/DoWis?rtId=" + t.RtId + "&tId=" + tId + "&wiIds=w" + tId + "a&rcIds=r1");
             Assert.True(page.StartsWith("500") && page.Contains("e4C95TCrIaf4yGe7oL.e6ehhpDAp"), page);
         }
+
+        [Fact]
+        public void EachPageWithoutPostedData_RendersBehindTheLogin()
+        {
+            var u = site.NewUserInRole("pw-9", "Administrators");
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string dir = AppDomain.CurrentDomain.BaseDirectory;
+            while (!System.IO.File.Exists(System.IO.Path.Combine(dir, "Backend.sln"))) dir = System.IO.Path.GetDirectoryName(dir);
+            var failed = new List<string>();
+            foreach (string url in System.IO.File.ReadAllLines(System.IO.Path.Combine(dir, "tests", "ObmeNix.Tests", "pages.txt")))
+            {
+                if (url.Trim() == "") continue;
+                string page = site.Pages.Get(url);
+                if (!page.StartsWith("200") || !page.Contains("</"))
+                    failed.Add(url + ": " + page.Substring(0, Math.Min(page.Length, 1500)));
+            }
+            Assert.True(failed.Count == 0, string.Join("\n", failed));
+        }
     }
 }
