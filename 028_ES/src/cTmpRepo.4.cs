@@ -7,7 +7,8 @@ using System.Xml;
 public partial class cTmpRepo : cBORepo
 {
 
-    private ESDataRef dataRef;
+    // The reference helper that Connect joins to this repository's connection and transaction (cTmpRepo.cs).
+    private ESDataRef dataRef => Helper;
 
     private static string EscapeSqlText(string value)
     {
@@ -315,12 +316,13 @@ public partial class cTmpRepo : cBORepo
         MainTable.SetFilter("ObjType", 1);
         MainTable.SetFilter("ObjName", rtName);
         //根实体信息
-        string subTbls = "";
+        // LoadTmp reads the template's grants (withAcl), so they are fetched with its default sub-tables.
+        string subTbls = this.SubTablesToGet_() + ",ES_Acl,ES_AclDept";
         if (withSheetInfo)
         {
             // Sheet rows are fetched in addition to the default sub-tables, and only when they are
             // asked for.
-            subTbls = this.SubTablesToGet_() + ",ES_TmpSheet";
+            subTbls = subTbls + ",ES_TmpSheet";
         }
         // A failed read returns null with the error already set. A missing name also returns null,
         // but with no error set, so callers have to tell the two cases apart.

@@ -1,4 +1,6 @@
-﻿Imports Xunit
+﻿Imports CLDBCommon
+Imports Lorsario.Zenvaro.Core
+Imports Xunit
 
 ''' <summary>The administration pages behind the login, opened in-process (PageHost) as the administrator.</summary>
 <Collection("site")>
@@ -95,5 +97,26 @@ Public Class AdminTests
         Next
         Assert.Equal(1, m_site.AppRows("select 1 from ES_Dept where DeptNo = '" & no & "' and DeptName = 'Inbound' and SuperId = 74"))
         Assert.Equal(0, m_site.AppRows("select 1 from ES_Dept where DeptName = 'Outbound'"))
+    End Sub
+
+    ''' <summary>A grant given on the rights page (sysTmpAuth.aspx, its save) to a user on a template is listed there with its rights.</summary>
+    <Fact>
+    Public Sub AGrantOnATemplateIsListed()
+        Dim table As ESRtTable = Nothing
+        Dim t As cTmp = m_site.NewTemplate("Leases", table)
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/sysTmpAuth.aspx?rtId=" & t.RtId & "&rtName=Leases"
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        For Each button As String In form.Keys.Where(Function(k) k.StartsWith("btn")).ToList()
+            form.Remove(button)
+        Next
+        form("__EVENTTARGET") = "linkSave"
+        ' A row of the grid as its script sends it: the user Admin (1), who may read and print.
+        form("hidData") = "User|Admin|0|||false|false|false|false|true|true|false|false|0|false|false|false|||0|1|false||||1"
+        Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(answer.Contains("closeTmpAuth(true)"), answer)
+        Dim page As String = m_site.Pages.Open(url)
+        Assert.True(page.Contains(">Admin<"), page)
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(page, "id='chk' checked").Count)
     End Sub
 End Class

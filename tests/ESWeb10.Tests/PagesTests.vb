@@ -10,14 +10,12 @@ Public Class PagesTests
         m_site = site
     End Sub
 
-    ''' <summary>Every page's markup compiles against its class and the page answers; the pages still out of the build (README) aside.</summary>
+    ''' <summary>Every page's markup compiles against its class and the page answers.</summary>
     <Fact>
     Public Sub EveryPageOpens()
-        Dim out() As String = {"getWordFileUrl.aspx"}
         m_site.Pages.LogIn(AppSite.AppDb, 1)
         Dim failed As New List(Of String)
         For Each f As String In Directory.GetFiles(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10"), "*.aspx", SearchOption.AllDirectories)
-            If Array.IndexOf(out, Path.GetFileName(f)) >= 0 Then Continue For
             Dim page As String = m_site.Pages.Open(f.Substring(m_site.Root.Length + 1).Replace("\", "/"))
             If page.Contains("ParseException") OrElse page.Contains("CompilationException") OrElse page.Contains("HttpCompileException") Then failed.Add(f & ": " & page.Substring(0, Math.Min(600, page.Length)))
         Next

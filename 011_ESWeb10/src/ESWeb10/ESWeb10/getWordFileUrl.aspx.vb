@@ -75,7 +75,7 @@ Namespace ESWeb10.ESWeb10
                 Dim aryFileName() As String
 
                 Randomize()
-                sTempTileName = Timer() & Rnd()
+                sTempTileName = DateAndTime.Timer & Rnd()
                 sChartPath = Server.MapPath("../chart") & "\"
                 ' Only the file-name part of the query value is kept. A name without a .doc or
                 ' .docx ending gets .docx, e.g. "report" becomes "report.docx".
@@ -105,7 +105,9 @@ Namespace ESWeb10.ESWeb10
                 Try
                     ' Negative results mean the fill failed. Only -1 and -2 have their own
                     ' messages; other negative values return without a message.
-                    Dim nRet As Integer = XmlWord.FillDataToWord(m_oTmpWord, hData, sChartPath & sFileRealName)
+                    ' The core's FillDataToWord takes the tables as dictionaries, and the user's connection state.
+                    Dim dData = hData.Keys.Cast(Of String)().ToDictionary(Function(t) t, Function(t) CType(hData(t), Hashtable).Keys.Cast(Of String)().ToDictionary(Function(f) f, Function(f) CType(hData(t), Hashtable)(f)))
+                    Dim nRet As Integer = XmlWord.FillDataToWord(m_oTmpWord, dData, sChartPath & sFileRealName, thisConn.m_stateForEsCore3)
                     If nRet < 0 Then
                         If nRet = -1 Then
                             errWindow.innerScript(Me, "alert('" & mRm.GetString("S58564") & "')", "JavaScript", "showMsgClientScript", True, 0)
