@@ -119,4 +119,20 @@ Public Class AdminTests
         Assert.True(page.Contains(">Admin<"), page)
         Assert.Equal(2, Text.RegularExpressions.Regex.Matches(page, "id='chk' checked").Count)
     End Sub
+
+    ''' <summary>The log page (log.aspx) pages a user's entries of a day: 25 entries make a first page of 20 and a last of 5.</summary>
+    <Fact>
+    Public Sub TheLogIsPagedPastTwentyEntries()
+        m_site.AppSql("delete from ES_Log where UserId = 1 and OpTime < '2024-03-06'")
+        m_site.AppSql("insert into ES_Log (LogId, LogType, OpTime, UserId, UserName, OpDesc) select 'L' || i, 1, timestamp '2024-03-05 08:00' + i * interval '1 minute', 1, 'Logger', 'Entry ' || i from generate_series(1, 25) i")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/log.aspx?type=5&startdate=2024-03-05&enddate=2024-03-05"
+        Dim first As String = m_site.Pages.Open(url)
+        Assert.True(Text.RegularExpressions.Regex.Matches(first, ">Logger<").Count = 20, first)
+        Dim form As Dictionary(Of String, String) = Site.FormFields(first)
+        form.Remove("btnGo")
+        form("__EVENTTARGET") = "btnNext"
+        Dim last As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(Text.RegularExpressions.Regex.Matches(last, ">Logger<").Count = 5, last)
+    End Sub
 End Class

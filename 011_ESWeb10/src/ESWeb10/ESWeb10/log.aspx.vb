@@ -245,7 +245,8 @@ Public Class Appfunc_log
             If theRecordset.eof Then Exit For
             thisDataRow = dt.NewRow
             With thisDataRow
-                If (Me.ViewState("CurrentPageIndex") = 0) OrElse (Me.ViewState("CurrentPageIndex") = Me.ViewState("PageCount") - 1) Then
+                ' The columns follow the row number that SqlHelper.GetOnePage puts first on a page of several.
+                If Not theRecordset.fieldName(0).Equals("_rowNum", StringComparison.OrdinalIgnoreCase) Then
                     .Item("description") = theRecordset.fields(colIndex.desprition)
                     .Item("logtime") = theRecordset.fields(colIndex.logtime)
                     .Item("repName") = theRecordset.fields(colIndex.repName)
