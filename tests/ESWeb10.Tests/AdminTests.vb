@@ -1,4 +1,6 @@
-﻿Imports Xunit
+﻿Imports CLDBCommon
+Imports Lorsario.Zenvaro.Core
+Imports Xunit
 
 ''' <summary>The administration pages behind the login, opened in-process (PageHost) as the administrator.</summary>
 <Collection("site")>
@@ -95,5 +97,42 @@ Public Class AdminTests
         Next
         Assert.Equal(1, m_site.AppRows("select 1 from ES_Dept where DeptNo = '" & no & "' and DeptName = 'Inbound' and SuperId = 74"))
         Assert.Equal(0, m_site.AppRows("select 1 from ES_Dept where DeptName = 'Outbound'"))
+    End Sub
+
+    ''' <summary>A grant given on the rights page (sysTmpAuth.aspx, its save) to a user on a template is listed there with its rights.</summary>
+    <Fact>
+    Public Sub AGrantOnATemplateIsListed()
+        Dim table As ESRtTable = Nothing
+        Dim t As cTmp = m_site.NewTemplate("Leases", table)
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/sysTmpAuth.aspx?rtId=" & t.RtId & "&rtName=Leases"
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        For Each button As String In form.Keys.Where(Function(k) k.StartsWith("btn")).ToList()
+            form.Remove(button)
+        Next
+        form("__EVENTTARGET") = "linkSave"
+        ' A row of the grid as its script sends it: the user Admin (1), who may read and print.
+        form("hidData") = "User|Admin|0|||false|false|false|false|true|true|false|false|0|false|false|false|||0|1|false||||1"
+        Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(answer.Contains("closeTmpAuth(true)"), answer)
+        Dim page As String = m_site.Pages.Open(url)
+        Assert.True(page.Contains(">Admin<"), page)
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(page, "id='chk' checked").Count)
+    End Sub
+
+    ''' <summary>The log page (log.aspx) pages a user's entries of a day: 25 entries make a first page of 20 and a last of 5.</summary>
+    <Fact>
+    Public Sub TheLogIsPagedPastTwentyEntries()
+        m_site.AppSql("delete from ES_Log where UserId = 1 and OpTime < '2024-03-06'")
+        m_site.AppSql("insert into ES_Log (LogId, LogType, OpTime, UserId, UserName, OpDesc) select 'L' || i, 1, timestamp '2024-03-05 08:00' + i * interval '1 minute', 1, 'Logger', 'Entry ' || i from generate_series(1, 25) i")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim url As String = "ESWeb10/ESWeb10/log.aspx?type=5&startdate=2024-03-05&enddate=2024-03-05"
+        Dim first As String = m_site.Pages.Open(url)
+        Assert.True(Text.RegularExpressions.Regex.Matches(first, ">Logger<").Count = 20, first)
+        Dim form As Dictionary(Of String, String) = Site.FormFields(first)
+        form.Remove("btnGo")
+        form("__EVENTTARGET") = "btnNext"
+        Dim last As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(Text.RegularExpressions.Regex.Matches(last, ">Logger<").Count = 5, last)
     End Sub
 End Class
