@@ -134,7 +134,7 @@ namespace CommonLib
         backToStarter,
         // the workflow designer's names
         enuReturn_NA = cantBackTo, enuReturn_Sender = backToSender, enuReturn_Starter = backToStarter, FromLast = backToSender, FromFirst = backToStarter,
-}
+    }
 
     public enum CESEnum_UserState
     {
@@ -173,7 +173,7 @@ namespace CommonLib
         enuScope_Actor = Actor, enuScope_Field = byField, enuScope_Role = job, enuScope_User = User, AuthByFld = byField, AuthByPerson = User, AuthByRole = job, AuthByStep = Actor,
         // the workflow designer's names (frmDgn_wf)
         wfScopeType_Role = job, wfScopeType_Rtf = byField,
-}
+    }
 
     /// <summary>
     /// InAuthScopes is written last but is 0, while Assign is 1 and AssignInAuthScopes 2; the
@@ -188,7 +188,7 @@ namespace CommonLib
         None = -1,
         // the workflow designer's names
         enuAuth_Manual = Assign,
-}
+    }
 
     //消息提示方式
     //0-不提示，1-待办提示，2-截止提示，3-完成提示，4-短信提示，5-新闻提示
@@ -203,7 +203,7 @@ namespace CommonLib
         wxAndding,
         // the notice designer's numbered kinds (frmDgn_TmpNotice, frmDgn_CustomNotice)
         Notice1 = Todo, Notice2 = deadLine, Notice3 = done, Notice4 = sms, Notice5 = news, Notice6 = wxAndding,
-}
+    }
 
     public enum CESEnum_wiType
     {
@@ -258,7 +258,7 @@ namespace CommonLib
         IfRemindOnce = once, IfRemindMoreThanOnce = repeatedly,
         // the workflow designer's name (frmDgn_wf)
         wfRmd_None = noRemind,
-}
+    }
 
     //时间单位-->数据库中的数据
     public enum CESEnum_wftimeUnit
@@ -270,7 +270,7 @@ namespace CommonLib
         tuMonth,
         // the workflow designer's names
         DAY = tuDay, Week = tuWeek, Weeks = tuWeek, Month = tuMonth,
-}
+    }
 
     //所有人/execActor类型1-all,0-select
     public enum CESEnum_wftActorType
@@ -280,7 +280,7 @@ namespace CommonLib
         AllActor,
         // the workflow designer's name (frmDgn_wf)
         wftActor_Person = sender,
-}
+    }
 
     //操作者用户关系0-自己；1-上级；2-直属下级；3-全部下级
     public enum CESEnum_wfUserRela
@@ -303,7 +303,7 @@ namespace CommonLib
         NONE_DEAD_LINE = noDeadline, NoneLimit = noDeadline, DEAD_DURATION = Interval, EndByXxDay = Interval, DEAD_DAY_TIME = timePoint, EndByXxTime = timePoint, EndByFld = fldtime,
         // the workflow designer's names (frmDgn_wf)
         wfDL_None = noDeadline, wfDL_Days = Interval, wfDL_Time = timePoint, wfDL_DayTime = IvAndTp, wfDL_byField = fldtime,
-}
+    }
 
     /// <summary>
     /// unknown is -1, so normalTask is 0, startTask 1, transTask 2, JointTask 3, InTask 4; 5 is

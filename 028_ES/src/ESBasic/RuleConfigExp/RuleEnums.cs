@@ -29,7 +29,7 @@ namespace ESBasic.RuleConfigExp
         逻值 = esDTypeLogic,
         // the rule, view and notice dialogs' names for an expression's type
         ExpBoolean = esDTypeBoolean, EES_Boolean = esDTypeBoolean, ES_TypeBool = esDTypeBoolean, enumBoolean = esDTypeBoolean, ACNT是否 = esDTypeBoolean, esLogical = esDTypeLogic, eBhLexp = esDTypeLogic, esDT_STRING = esDTypeString, esTypeString = esDTypeString, eExp_String = esDTypeString, esETxt = esDTypeString, ES_TypeInt = esDTypeNum, ExpReturnInteger = esDTypeNum, esExpUnknow = esDTypeNone, eBhExp = esDTypeVar,
-}
+    }
 
     /// <summary>
     /// normal is 0, so a default or unset value reads as normal, not isNull.
