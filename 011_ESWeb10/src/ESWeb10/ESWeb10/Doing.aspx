@@ -3,6 +3,24 @@
 <html>
 <head> 
 <title>WebWindow</title>
+<% if (1 == 0) { %>
+<script language=vbscript src="../inc/ESWebUtil.js"></script>
+<script language=javascript src="../inc/prototype.js"></script>
+<script language=vbscript src="../inc/mainFunc.vbs"></script>
+<script language=javascript charset="gb2312" src="../inc/menu.js"></script>
+<script language=javascript charset="gb2312" src="../inc/ShowModule.js"></script>
+<script language=javascript src="../inc/toolbar.js"></script> 
+<script language=vbscript src="../inc/pubVbFun.vbs"></script>
+<script language=vbscript src="../inc/filterFunc.vbs"></script>
+<script language=vbscript src="../inc/appScript.vbs"></script>
+<script language=vbscript src="../inc/statusbar.vbs"></script>        
+<script language=vbscript src="../inc/defaultPgFun.vbs"></script>
+<script language=javascript src="../inc/FilterShowFields.js"></script>
+<script language=javascript src="../inc/VBtoJS.js"></script>
+<script language=vbscript src="../inc/ESMenu.vbs"></script>
+<script language=javascript charset="gb2312" src="../inc/xmlFunc.js"></script>
+<script language=vbscript src="../inc/xmlFunc.vbs"></script>
+<% } %>
 <script language=javascript src="../inc/lib.js"></script> 
 <script language=javascript charset="gb2312" src="../inc/shellfuncs.js"></script>
 <link rel="stylesheet" type="text/css" href="../css/qc_css.css">
