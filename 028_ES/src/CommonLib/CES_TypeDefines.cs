@@ -94,7 +94,7 @@ namespace CommonLib
         ldapUser = 3,
         Admin = General,
         eCESEnum_UTypeDomain = DomainUser, eCESEnum_UTypeLDUser = ldapUser,
-        viewer = autoReg, // ObmeNix's spelling: a user registered from WeChat/DingTalk
+        viewer = autoReg, // ObmeNix's spelling; no caller shows its value (its one use, _BaseController's needChangePwd, is read nowhere)
     }
 
     public struct CESType_SysVar

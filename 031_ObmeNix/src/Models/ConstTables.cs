@@ -51,8 +51,8 @@ namespace ObmeNix.Models
     /// <summary>A mobile function's link (MbFuncInfo.LinkType): a template, with its workflow (1 is a query).</summary>
     public enum CESEnum_LinkType { WorkFlow = 0 }
 
-    /// <summary>A task field's kind in the work item dealer's query, whose column is read through the hidden look-up;
-    /// this version has no button fields.</summary>
+    /// <summary>A task field's kind in the work item dealer's query, whose column is read through the hidden look-up, so
+    /// the comparison is never reached; no caller or schema shows a button field's number (-1 matches no field).</summary>
     public enum ESEnum_RtFldType { btnFld = -1 }
 
     /// <summary>A list item's font size: 1 is the normal size, above it larger, below it smaller (CustomHelpers).</summary>
