@@ -11,6 +11,10 @@ Friend Module DialogConst
     Friend Const gc_sLanguageEmpty As String = "gc_sLanguageEmpty"
     Friend Const gc_sLanguageBadName As String = "gc_sLanguageBadName"
     Friend Const FILE_DGNSYSVAR As String = "FILE_DGNSYSVAR"
+    ''' <summary>ErrorControl.ErrMsg under the bare name the dialogs call (the core's xlFunc.errMsg is imported too).</summary>
+    Friend Function ErrMsg(number As Integer, ParamArray params() As Object) As String
+        Return ErrorControl.ErrMsg(number, params)
+    End Function
 End Module
 
 ''' <summary>The ids of the page-setup dialog's column titles and of its list of print variables (frmDgn_PrintProp).</summary>

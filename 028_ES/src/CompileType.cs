@@ -824,6 +824,8 @@ public enum CESEnum_ProtectType : int {
     ESPTFL = protectAll, ESPTND = noProtect, ESPTPT = protectPartial, ProtectSome = protectPartial,
     // VeltaVia's case book: the whole book (its sheet ids ':0'), or nothing (the formula lock is then dropped, as it needs protection)
     AllWorkBook = protectAll, NothingExpectChart = noProtect,
+    // the template save dialog (frmDgn_TmpSave): its list's items 0 to 2
+    eProtect_No = noProtect, eProtect_Yes = protectAll, eProtect_Self = protectPartial,
 }
 /// <summary>
 /// The numbers identify stored password formats, so keep existing values unchanged or saved

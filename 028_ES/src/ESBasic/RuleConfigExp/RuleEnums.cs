@@ -366,6 +366,8 @@ namespace ESBasic.RuleConfigExp
         Qry = eRecQryOpen, // ObmeNix's spelling
         // VeltaVia's facade: a template opened in design (TmpOpen_)
         URecType_Tmp = eRecTmpOpen,
+        // VeltaVia's dialogs: a template opened, imported or saved in design; copying rights from; a linked template
+        emUdType_dgntmps = eRecTmpOpen, URecTmp = eRecTmpOpen, URT_DTREAL = eRecTmpOpen, uTmp = eRecTmpCopyAuthFm, eObjectSelectRecently = eRecTmpLink,
     }
 
     public enum Enum_esExpUseFor
@@ -397,6 +399,8 @@ namespace ESBasic.RuleConfigExp
         基础过滤 = esExpUseForUnknow,
         // the rule, view, workflow and notice dialogs' names for what an expression is for
         RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
+        // the template properties' lock expression (frmDgn_TmpProp)
+        esOnlyUse4Esp = esLockExp,
 }
 
     public enum Enum_esRuleOp
