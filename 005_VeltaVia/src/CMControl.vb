@@ -225,7 +225,7 @@ Public Class CMControl
         Return rt
     End Function
 
-    Friend Shared Function SelectTmpClass(ByRef iClassId As Integer, ByRef sFullName As String, ByRef sSelfName As String, ByVal bNewAllowed As Boolean, ByVal bHideClassIn As Boolean, ByVal sHideClass As String) As Boolean
+    Friend Shared Function SelectTmpClass(ByRef iClassId As Integer, ByRef sFullName As String, ByRef sSelfName As String, ByVal bNewAllowed As Boolean, Optional ByVal bHideClassIn As Boolean = False, Optional ByVal sHideClass As String = "") As Boolean
         Dim frmUI As VeltaVia.frmDgn_selectTmpClass
         Dim rt As Boolean
         frmUI = New VeltaVia.frmDgn_selectTmpClass

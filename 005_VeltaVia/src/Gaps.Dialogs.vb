@@ -327,3 +327,9 @@ Friend NotInheritable Class Lan
         Return ResourceControl.LoadResString(word, word)
     End Function
 End Class
+
+''' <summary>The separators of the system variables' names and keys, as the core's cExpressionWrapper.GetSysVar joins them (frmDgn_TmpProp).</summary>
+Friend NotInheritable Class PubConst
+    Public Const sFlag3 As String = ","
+    Public Const sFlag4 As String = ","
+End Class

@@ -17,5 +17,12 @@ Public Module gModule
     Public g_newConnState As CESTypeConnState
     Public Const cstBuiltIn As Integer = 2 '内建功能（界面化操作）
     Public g_oAclRule As CESType_AclRule    '全局权限
+    ''' <summary>Raised when the template properties dialog has saved a template's properties.</summary>
+    Public Event TmpPropSaved(oTmp As cTmp)
+
+    ''' <summary>Tells the listeners of TmpPropSaved (frmDgn_TmpProp calls it after a successful save).</summary>
+    Public Sub TmpPropChanged(oTmp As cTmp)
+        RaiseEvent TmpPropSaved(oTmp)
+    End Sub
 
 End Module

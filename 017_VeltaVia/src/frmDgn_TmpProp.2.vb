@@ -117,9 +117,9 @@ Partial Public Class frmDgn_TmpProp
                 chkExcel.Checked = False
         End Select
 
-        If m_oTmp.Prop.InheritNFS() Then
+        If m_oTmp.Prop.InheritNFS Then
             rdoInheritNFS.Checked = True
-        ElseIf m_oTmp.Prop.SaveFileInNFS() Then
+        ElseIf m_oTmp.Prop.SaveFileInNFS Then
             rdoNFS.Checked = True
         Else
             rdoDB.Checked = True
@@ -205,7 +205,7 @@ Partial Public Class frmDgn_TmpProp
         End If
 
         '检查锁定设置时间和导入时间
-        If chkLockExp.Checked() And (m_oTmp.LockExpText() = "") Then
+        If chkLockExp.Checked() And (m_oTmp.LockExpText = "") Then
             ErrorControl.EchoMsg(ResourceControl.LoadResString(52902), True)
             TabControl.SelectedTab = tpglock
             Exit Function

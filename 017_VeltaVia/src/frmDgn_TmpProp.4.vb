@@ -201,7 +201,7 @@ Partial Public Class frmDgn_TmpProp
 					.R = True
 					.DeleteDetails = True
 					.CanWatchWfProc = True
-					.AdvRead.ReadScope = SimpleQry.CESEnum_TmpReadScope.ChargerAndMe ''默认负责人和我
+					.AdvRead.ReadScope = CESEnum_TmpReadScope.ChargerAndMe ''默认负责人和我
 					.Prt = False
 					.Export = False
 					.SaveLocal = False

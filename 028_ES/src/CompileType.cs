@@ -1368,6 +1368,7 @@ public enum CESEnum_TmpReadScope : int {
     ownOrgAndSubDept = 7,
     servingDeptAndSubDept = 8,
     sameRole = 9,
+    ChargerAndMe = Self, // the template properties' default for a new right (frmDgn_TmpProp)
 }
 public enum CESEnum_TmpWordNamingRule : int {
     /// <summary>

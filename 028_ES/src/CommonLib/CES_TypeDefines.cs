@@ -118,13 +118,16 @@ namespace CommonLib
     public enum CESEnum_wfJointType
     {
         All = 0,
-        Part
+        Part,
+        // the route dialog (frmDgn_wfLine): each user's task apart, or joined by a count
+        wfSplt = All, wfMf = Part,
     }
 
     public enum CESEnum_wfJointNumType
     {
         Person = 0,
-        Percent
+        Percent,
+        wfEq = Person, // frmDgn_wfLine's default
     }
 
     public enum CESEnum_wfTaskReturnType      //待办退回方式
