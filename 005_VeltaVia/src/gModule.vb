@@ -17,6 +17,9 @@ Public Module gModule
     Public g_newConnState As CESTypeConnState
     Public Const cstBuiltIn As Integer = 2 '内建功能（界面化操作）
     Public g_oAclRule As CESType_AclRule    '全局权限
+    ''' <summary>The template opener's tree (frmDgn_TmpOpen): the current file's node key, a class node's image key.</summary>
+    Public Const g_sClsIdxCurFile As String = "g_sClsIdxCurFile"
+    Public Const g_sClsIdxNull As String = "g_sClsIdxNull"
     ''' <summary>Raised when the template properties dialog has saved a template's properties.</summary>
     Public Event TmpPropSaved(oTmp As cTmp)
 
