@@ -149,7 +149,24 @@ Friend Module PopConst
     Friend Const RUN_SELECTTREE_SPLITERSTR As String = "|"
     Friend Const RUN_SELECTTREE_STARTSTR As String = RUN_SELECTTREE_SPLITERSTR
     Friend Const RUN_SELECTTREE_ENDSTR As String = RUN_SELECTTREE_SPLITERSTR
+    ''' <summary>The list's lazily loaded tree (frmRun_PopList): its root's key, and the text of the stand-in child that
+    ''' frmRun_PopList.2 adds under a node whose children are not loaded yet ("True").</summary>
+    Friend Const c_sListRoot As String = RUN_SELECTTREE_ROOT
+    Friend Const c_sWaiting As String = "True"
 End Module
+
+''' <summary>The list pop-up's filter pieces (frmRun_PopList): a condition item's operator (the core's
+''' CESType_DataFilterCondItem.op, "=" by default) and the join of a filter's conditions (its root's op, "and", as the
+''' core's ESStdListRepo reads it).</summary>
+Friend NotInheritable Class BaseQry
+    Public Const c_sEq As String = "="
+    Public Const c_sAnd As String = "and"
+End Class
+
+''' <summary>A filter condition's comparison in the filter XML (frmRun_PopList), as the core's Std.GetXmlCondSql reads "op".</summary>
+Friend Enum QryType
+    Eq = CESEnum_CompOp.opEqual
+End Enum
 
 ''' <summary>The view designer's ids (frmDgn_View): its texts are the string table's from 37000 on, the number of the
 ''' error each reports (Err.Raise(37033, , LoadResString(g_iBaseCtlResMin + 33 …))).</summary>

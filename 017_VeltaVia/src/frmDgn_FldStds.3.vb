@@ -47,7 +47,7 @@ Partial Friend Class frmDgn_FldStds
                 End If
                 If m_iStdType = CESEnum_StdType.StdType_SeriaNumber Then
                     ' Switch returns the value paired with the first checked option.
-                    .AutoIdGen = Switch(_optAutoIdGen_0.Checked, CesEnum_AutoIdGen.AutoIdGen_DBTrigger, _
+                    .AutoIdGen = Interaction.Switch(_optAutoIdGen_0.Checked, CesEnum_AutoIdGen.AutoIdGen_DBTrigger, _
                                            _optAutoIdGen_1.Checked, CesEnum_AutoIdGen.AutoIdGen_InitMAX, _
                                            _optAutoIdGen_2.Checked, CesEnum_AutoIdGen.AutoIdGen_BindInc)
                     .NoBindNoId = chkNoBindNoId.Checked

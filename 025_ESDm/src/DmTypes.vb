@@ -24,8 +24,9 @@ Public Enum CESENUM_DMFOLDER_FILTER
     kFilterFolderId
     kFilterPathId
     kFilterPathName
-    ''' <summary>VeltaVia's document view's name of the filter by the folder's id.</summary>
+    ''' <summary>VeltaVia's document view's and check-out dialog's names of the filter by the folder's id.</summary>
     All = kFilterFolderId
+    enumAll = kFilterFolderId
 End Enum
 
 Public Enum CESENUM_DMFOLDERS_FILTER

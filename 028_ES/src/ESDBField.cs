@@ -52,6 +52,8 @@ public class ESDBField : BOItem
 		public int RefTableId;
 		public string RtId = "";
 		internal string Description = "";
+		/// <summary>The field's description under the name VeltaVia's table dialog reads (frmDgn_Table_1).</summary>
+		public string Comment { get { return Description; } set { Description = value; } }
 		internal string MatchPattern = "";
 		public bool IsPk;
         internal bool OtherCanDesign;

@@ -460,6 +460,9 @@ namespace CommonLib
         Save = 1, // 保存时流水号更新
         FldChg = 2, // 流水号涉及字段值变化后流水号更新
         OnSave = Save,
+        // the field standard dialog's options 0 to 2 (frmDgn_FldStds)
+        CESAIG_No = fill, CESAIG_FromBind = Save, CESAIG_FromNewId = FldChg,
+        AutoIdGen_DBTrigger = fill, AutoIdGen_InitMAX = Save, AutoIdGen_BindInc = FldChg,
     }
 
     /// <summary>
