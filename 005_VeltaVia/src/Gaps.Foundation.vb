@@ -311,10 +311,27 @@ Friend Module CaseBookConst
     ''' <summary>Where ExpandTable0 inserts: rows below ("r") or columns to the right ("c"), as Print_expandTp passes them.</summary>
     Friend Const gcBELOW As String = "r"
     Friend Const gcRIGHTER As String = "c"
+    ''' <summary>Where the case book's errors happened: its module, and ExecTimeQry (its timed query).</summary>
+    Friend Const cModName As String = "XlCaseBook"
+    Friend Const cProcExecTimeQry As String = "ExecTimeQry"
 End Module
+
+''' <summary>The rules the facade lists for running by hand: query rules run manually and update rules run manually (the
+''' core's rule operations; the case book loads the latter by Op 4).</summary>
+Friend Enum CESEnum_RuleDefine
+    EXECMANUAL = Enum_esRuleOp.eFill_Manual
+    EXEC_UPDMASTER = Enum_esRuleOp.eUpd_Manual
+End Enum
 
 ''' <summary>The protection mark of a book whose sheets are all locked (the case book sets ":0" for a whole-book
 ''' protection).</summary>
 Friend NotInheritable Class ConstMark
     Friend Const Mark_AllSheetsAreLocked As String = ":0"
 End Class
+
+''' <summary>The kinds of a sheet's shapes that the case book's print copies (an OLE control, a picture), as the EsWeb
+''' site's CESShapeType numbers them.</summary>
+Friend Enum CESShapeType
+    CESOLEControlObject = 12
+    CESPicture = 13
+End Enum

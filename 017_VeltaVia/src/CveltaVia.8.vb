@@ -88,7 +88,7 @@ Partial Public Class CveltaVia
                     Dim sTmpName As String
                     Dim bIsSave As Boolean, bDM As Boolean
                     Dim sNote As String
-                    Dim eSaveChoice As ESCore.Enum_ESCBase.CESEnum_SaveChoice
+                    Dim eSaveChoice As Enum_ESCBase.CESEnum_SaveChoice
                     Dim eFileFormat As CESEnum_fileFormat
 
 
@@ -97,8 +97,8 @@ Partial Public Class CveltaVia
                     eFileFormat = xlBook.FileFormat
                     ' m_bShowDialog is True only while the choice dialog is open.
                     m_bShowDialog = True
-                    TmpSaveChoice(sRtName, bNeedSave,
-                                  XlVersion,
+                    CMControl.TmpSaveChoice(sRtName, bNeedSave,
+                                  AppInstance.XlVersion,
                                   sNote, bIsSave, sTmpName,
                                   bDM, eFileFormat, eSaveChoice)
                     m_bShowDialog = False
@@ -127,7 +127,7 @@ Partial Public Class CveltaVia
                                     sWarn &= LoadResString(gc_IDS_TMP_AUTH_FAIL_FAIL, gc_bTRUE)
                                 End If
                                 If Len(sUser) > 0 Then
-                                    sWarn &= ErrMsg(24573, sUser)
+                                    sWarn &= ErrorControl.ErrMsg(24573, sUser)
                                 End If
                                 EchoMsgInExcel(sWarn, MessageBoxIcon.Exclamation)
                                 Exit Sub
@@ -195,7 +195,7 @@ Partial Public Class CveltaVia
 
 
     Private Sub TmpAuth(ByVal rtId As String, ByVal rtName As String)
-        TmpProp(rtId, rtName, 2)
+        CMControl.TmpProp(rtId, rtName, 2)
     End Sub
 
     Private Function SaveLocal(ByVal fileFormat As Integer) As String
@@ -209,7 +209,7 @@ Partial Public Class CveltaVia
             Case 0
                 sFilter = LoadResString(gc_IDS_EXCEL_FILE_FILTER)
             Case 2
-                If XlVersion <= 11 Then
+                If AppInstance.XlVersion <= 11 Then
                     sFilter = LoadResString(gc_IDS_EXCEL_95_FILE_FILTER)
                 Else
                     sFilter = LoadResString(gc_IDS_EXCEL_97_FILE_FILTER)
@@ -217,7 +217,7 @@ Partial Public Class CveltaVia
             Case 3
                 sFilter = LoadResString(gc_IDS_EXCEL_97_95_FILE_FILTER)
             Case Else
-                If XlVersion <= 11 Then
+                If AppInstance.XlVersion <= 11 Then
                     sFilter = LoadResString(gc_IDS_XLS_MODEL_FILE_FILTER)
                 Else
                     sFilter = LoadResString(gc_IDS_XLT_MODEL_FILE_FILTER)
