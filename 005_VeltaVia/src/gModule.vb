@@ -17,6 +17,8 @@ Public Module gModule
     Public g_newConnState As CESTypeConnState
     Public Const cstBuiltIn As Integer = 2 '内建功能（界面化操作）
     Public g_oAclRule As CESType_AclRule    '全局权限
+    ''' <summary>Whether the host is WPS/ET (ModPubFunc opens spreadsheets in its program then; the add-in sets it).</summary>
+    Public g_bIsWps As Boolean
     ''' <summary>The template opener's tree (frmDgn_TmpOpen): the current file's node key, a class node's image key.</summary>
     Public Const g_sClsIdxCurFile As String = "g_sClsIdxCurFile"
     Public Const g_sClsIdxNull As String = "g_sClsIdxNull"

@@ -304,7 +304,7 @@ L0:
 			If oFld.IsReturnText Then
 				If chkMulti.Checked Then
 					If grdSelect.RowCount > 0 Then
-						m_arrReturnVal(0, 0) = grdSelect(0, objHash(oFld.DispName))
+						m_arrReturnVal(0, 0) = grdSelect.Text(0, objHash(oFld.DispName))
 					End If
 				Else
 					m_arrReturnVal(0, 0) = grd.Text(grd.CurrentRowIndex, objHash(oFld.DispName))
@@ -315,7 +315,7 @@ L0:
 
 		If chkMulti.Checked Then
 			If grdSelect.RowCount > 0 Then
-				m_arrReturnVal(0, 0) = grdSelect(0, objHash(m_oList.ListFld(0).DispName))
+				m_arrReturnVal(0, 0) = grdSelect.Text(0, objHash(m_oList.ListFld(0).DispName))
 			End If
 		Else
 			m_arrReturnVal(0, 0) = grd.Text(grd.CurrentRowIndex, objHash(m_oList.ListFld(0).DispName))

@@ -1,6 +1,3 @@
-Imports JalbeLia
-Imports Xunit
-
 ''' <summary>
 ''' A date cell's serial number as the add-in shows it (ModPubFunc.F_NumToDate, read by the date pick-list): the
 ''' spreadsheet's day count with its 1900-02-29, and the field's time format.
