@@ -130,6 +130,8 @@ Friend Module TablesDesignerKeys
     Friend Const TB_LOADTABLE As String = "TB_LOADTABLE"
     Friend Const TB_RECREATERSTER As String = "TB_RECREATERSTER"
     Friend Const TB_SAVE_STRC As String = "TB_SAVE_STRC"
+    ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.4 finds it (tb.Items("save")).</summary>
+    Friend Const tb_btn_Save As String = "save"
 End Module
 
 ''' <summary>The run-time pickers' names (frmRun_PopTree, frmRun_PopList): the local table of a tree's nodes that the core's
