@@ -281,7 +281,7 @@ ErrHandle:
                     aryMenuPath = Split(menuPath, "-")
                     aryMenu = Split(fullPath, "-")
                     menuNodeKey = CStr(CESEnum_TreeNode.NodAll)
-                    For i = 0 To CType(UBound(aryMenuPath), [Short])
+                    For i = 0 To CType(UBound(aryMenuPath), Short)
                         If tv.GetNode(CStr(CESEnum_TreeNode.NodAll) & "-" & aryMenuPath(i)) Is Nothing Then
                             tv.AddNode((CStr(CESEnum_TreeNode.NodAll) & "-" & aryMenuPath(i)), aryMenu(i), menuNodeKey, "pic_Core2_ModuleGroup", "", False, False, False, bold)
                         End If
