@@ -343,6 +343,12 @@ Friend NotInheritable Class CESEnum_xmlAttr
     Public Const id As String = "id"
 End Class
 
+''' <summary>The template import's XPath to a child element by its Name (frmDgn_TmpImport closes it with the name and "']"):
+''' a table under ESRtTables (the core's ESRtTable.ToXml writes Table Name=…), a domain under a table.</summary>
+Friend Module TmpImportConst
+    Friend Const System_Renamed As String = "*[@Name='"
+End Module
+
 ''' <summary>The table designer's word lookup (frmDgn_Tables: its toolbar's and tree menu's keys "Edit", "Save As" …): the
 ''' word in the user's language from the string table, which is not in the repository, so the word itself.</summary>
 Friend NotInheritable Class Lan

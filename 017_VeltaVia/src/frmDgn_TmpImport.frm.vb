@@ -505,7 +505,7 @@ L0:
 					Call AppItemToList(oAutoId.GetAttribute(CStr(CESEnum_xmlAttr.id)), sStdAutoIds)
 				Next i
 				
-				Call PopImportData(sImportFile, "", aKeys, aVals)
+				Call CesControl.PopImportData(sImportFile, "", aKeys, aVals)
 				If aVals Is Nothing Then Exit Sub
 				lSize = aVals.Length
 				' Nothing is imported when the file yields one value or fewer.
@@ -796,7 +796,7 @@ L1:
 			GoTo L0
 		End If
 		
-		If Not oTmpRepo.FromXml(oTmpNode1, oTmp, "") Then
+		If Not oTmpRepo.FromXml(oTmpNode1, "", oTmp) Then
 			m_sErrText = m_sErrText & ResourceControl.LoadResString(28729) & ResourceControl.LoadResString(28730) & oTmpRepo.ErrDescription & ResourceControl.LoadResString(28732)
 		Else
 			Call AddImportResult(ResourceControl.LoadResString(28744), ResourceControl.LoadResString(28745))
@@ -1076,13 +1076,13 @@ L1:
 			Next 
 		End If
 		'修复 合并主表单
-		If sOldKeys.Length > 0 AndAlso sOldKeys.ToLower = SysFldName(CESEnum_SysFld.SysRcId).ToLower Then
+		If sOldKeys.Length > 0 AndAlso sOldKeys.ToLower = DBPub.GetSysFldName(CESEnum_SysFld.SysRcId).ToLower Then
 			sOldKeys = ""
 		End If
 		
 		aKeys = Nothing
 		aVals = Nothing
-		Call PopImportData(fileName, sOldKeys, aKeys, aVals)
+		Call CesControl.PopImportData(fileName, sOldKeys, aKeys, aVals)
 		If aVals Is Nothing Then Exit Sub
 		lSize = aVals.Length
 		If lSize > 1 Then
