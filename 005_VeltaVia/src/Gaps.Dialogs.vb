@@ -130,9 +130,22 @@ Friend Module TablesDesignerKeys
     Friend Const TB_LOADTABLE As String = "TB_LOADTABLE"
     Friend Const TB_RECREATERSTER As String = "TB_RECREATERSTER"
     Friend Const TB_SAVE_STRC As String = "TB_SAVE_STRC"
+    ''' <summary>The tree's node keys (frmDgn_Tables.9's NodeKey and SplitNodeKey_ take each as one character): the head
+    ''' before the node type and the mark before the real key, as TvNodeKey.NodeKey writes them ("x3_A").</summary>
+    Friend Const TVKEY_TP_HEAD As String = "x"
+    Friend Const TVKEY_TP_REAL As String = "_"
     ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.4 finds it (tb.Items("save")).</summary>
     Friend Const tb_btn_Save As String = "save"
 End Module
+
+''' <summary>The table designer's toolbar specs (frmDgn_Tables.9): items joined by "~", each "key,caption|icon,tooltip"
+''' (m_arrToolbar, as its builder writes them), so an item's key ends at the first comma; names joined for a prompt.</summary>
+Friend NotInheritable Class ESKey
+    Public Const SPLIT_KEY_STRING As String = "~"
+    Public Const SPLIT_KEY_BACKSLASH As String = ","
+    Public Const SPLIT_KEY_COMMA As String = ","
+    Public Const SEPARATOR_COMMA As String = ","
+End Class
 
 ''' <summary>The run-time pickers' names (frmRun_PopTree, frmRun_PopList): the local table of a tree's nodes that the core's
 ''' ESStdTreeRepo.CreateLocalData makes ("Tree_" and the tree's id; key, text, parent key) and the child count the picker
