@@ -263,7 +263,7 @@ Public Class frmDm_showDmLogs
         ' Column 1 matches grdCol.ObjectId and column 7 matches grdCol.Revision. These literals
         ' must move with the enum.
         iRevId = CInt(UoLogs.dataGrid.Text(1))
-        RepositoryProp(iRevId, "")
+        DmControl.RepositoryProp(iRevId, "")
     End Sub
 
     Private Sub tsmOpenDoc_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsmOpenDoc.Click
