@@ -400,3 +400,13 @@ Friend Module ListFillMarks
     Friend Const gc_sIDSplitFlag As String = FLDITM_SEPARATE
     Friend Const gc_sFldSplitFlag As String = FLDITM_SEPARATE
 End Module
+
+Namespace Global.ESBasic
+    ''' <summary>The separators the template properties' unit picker splits its record by (frmDgn_TmpProp.5:
+    ''' "id~name;id~name…", as its comment gives it).</summary>
+    Friend NotInheritable Class Constants
+        Friend NotInheritable Class SplitChar
+            Friend Const ItemSplitChar As String = "~"
+        End Class
+    End Class
+End Namespace
