@@ -168,6 +168,8 @@ Friend Module PopConst
     ''' frmRun_PopList.2 adds under a node whose children are not loaded yet ("True").</summary>
     Friend Const c_sListRoot As String = RUN_SELECTTREE_ROOT
     Friend Const c_sWaiting As String = "True"
+    ''' <summary>Ends the key of that stand-in child (its parent's key and this mark, so no real node has it).</summary>
+    Friend Const gc_KeySplitChar As String = RUN_SELECTTREE_SPLITERSTR
 End Module
 
 ''' <summary>The list pop-up's filter pieces (frmRun_PopList): a condition item's operator (the core's

@@ -575,3 +575,14 @@ Public Module ProcIds
         Return CStr(procId)
     End Function
 End Module
+
+''' <summary>Resource ids of the list pop-up (frmRun_PopList): its tree's root, the expand-all option and its
+''' description, the hidden key column's title.</summary>
+Friend NotInheritable Class CLS
+    Friend NotInheritable Class resStrID
+        Public Const emRoot As String = "emRoot"
+        Public Const emRoport_expendAll As String = "emRoport_expendAll"
+        Public Const emRoport_expendAllDesc As String = "emRoport_expendAllDesc"
+        Public Const emServiceRunStatusId As String = "emServiceRunStatusId"
+    End Class
+End Class
