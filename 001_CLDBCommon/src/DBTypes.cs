@@ -246,6 +246,8 @@ namespace CLDBCommon
         NotSet = unknown,
         // MiviBex.BLL's spellings, and the servers only it names.
         Kingase = KingBase, PG = PostgreSQL, OceanusBASE = 35, Calcite = 36,
+        // VeltaVia's query rule dialog (frmDgn_RuleQry): the rule's database through openquery, or not
+        EES_Oracle = Oracle, EES_SqlServer = SqlServer,
     }
 
     /// <summary>
