@@ -386,6 +386,8 @@ namespace CLDBCommon
         EnumTree = stdTree, EnumList = stdList, EnumInfo = stdInfoCollection, EnumSign = stdSignature, Sign = stdSignature,
         // VeltaVia's dictionary and field-standard dialogs' names
         StdType_List = stdList, StdType_Enum = stdDropdown, StdType_2DBarcode = std2dBarcode, StdType_InfoCollection = stdInfoCollection, StdType_Signature = stdSignature, StdType_SeriaNumber = stdAutoId, EsActSignatureStd = stdSignature, EsAutoIdStd = stdAutoId, EsIdStd = stdAutoId, EsCardRdrStd = stdInfoCollection, EsDropDownStd = stdDropdown, EsListStd = stdList, EsUseTypeStd = std2dBarcode, cesCodeStd = stdDropdown, cesTreeStd = stdTree, cesListStd = stdList, cesSignature = stdSignature, cesInfoCollection = stdInfoCollection, cesUnknown = unknown, cCEUnknown = unknown, Undefined = unknown, AutoId = stdAutoId, cstSTTree = stdTree, enumAutoIdGen = stdAutoId,
+        // the dropdown standard's dialog (frmAdm_StdDropdown) picks a class of its own type
+        Std_ValSet = stdDropdown,
         // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
         SystemVar = stdSysvar, dropdown = stdDropdown, tree = stdTree, list = stdList,
     }
