@@ -60,6 +60,19 @@ Public Class CShape
         End Get
     End Property
 
+    ''' <summary>The box's size (the workflow designer copies a task at half of it).</summary>
+    Public ReadOnly Property Width As Single
+        Get
+            Return m_width
+        End Get
+    End Property
+
+    Public ReadOnly Property Height As Single
+        Get
+            Return m_height
+        End Get
+    End Property
+
     ''' <summary>Places the box with its top-left corner at (x, y) on the diagram parent.</summary>
     Public Sub Add(x As Single, y As Single, parent As Uo_BaseGraphic, g As Graphics, width As Single, height As Single)
         m_parent = parent
