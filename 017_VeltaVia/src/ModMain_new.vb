@@ -7,6 +7,8 @@ Imports System.Xml
 
 Module ModMain_new
     Public gsReportsHidden As String
+    ''' <summary>The string-table id of the rule picker's "choose an operation" prompt (frmRun_RuleSel; its own name).</summary>
+    Public Const gcEmptyChoose As String = "gcEmptyChoose"
     '//------模板数据验证(编码、名称存在性、唯一性)
     Function TmpInputValidation(tmpNo As String, tmpName As String, _
     Optional assignFile As Boolean = False, Optional fileName As String = "") As Integer
