@@ -748,7 +748,7 @@ errHand:
         If n > 0 Then
             For i = 1 To n
                 oL = m_oL.Item(i)
-                sGraphic = oL.Graphic(cstZoomFactor)
+                sGraphic = oL.Xml(cstZoomFactor)
                 m_oXml.LoadXml(sGraphic)
                 oData = m_oXml.DocumentElement
                 oChild.AppendChild(oData)
@@ -1772,7 +1772,7 @@ errHand:
         If n > 0 Then
             For i = 1 To n
                 oL = m_oL.Item(i)
-                sGraphic = oL.Graphic(cstZoomFactor)
+                sGraphic = oL.Xml(cstZoomFactor)
                 m_oXml.LoadXml(sGraphic)
                 oData = m_oXml.DocumentElement
                 oChild.AppendChild(oData)
