@@ -412,3 +412,9 @@ Namespace Global.ESBasic
         End Class
     End Class
 End Namespace
+
+''' <summary>The table dialog's separator of a data domain's match words (frmDgn_Table_1), as the core's
+''' ESDataDomainRepo splits MatchPattern.</summary>
+Friend Module Table1Const
+    Friend Const ESKeySpliter As String = ","
+End Module
