@@ -134,6 +134,10 @@ Friend Module TablesDesignerKeys
     ''' before the node type and the mark before the real key, as TvNodeKey.NodeKey writes them ("x3_A").</summary>
     Friend Const TVKEY_TP_HEAD As String = "x"
     Friend Const TVKEY_TP_REAL As String = "_"
+    ''' <summary>A field looked up by its id (a merged field's MergeDependFld, the grid's field-id column 17): "F" and the
+    ''' id, the key the core's ESRtFields.Item takes for a field by id.</summary>
+    Friend Const CHR_TabGroupFldPrefix As String = "F"
+    Friend Const MyGrid_FldKey As String = "F"
     ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.4 finds it (tb.Items("save")).</summary>
     Friend Const tb_btn_Save As String = "save"
 End Module
