@@ -138,6 +138,10 @@ Friend Module TablesDesignerKeys
     ''' id, the key the core's ESRtFields.Item takes for a field by id.</summary>
     Friend Const CHR_TabGroupFldPrefix As String = "F"
     Friend Const MyGrid_FldKey As String = "F"
+    ''' <summary>A field with no link (its LinkType), and a domain's file base type (the core names files, attachments and
+    ''' links esBaseTypeLink).</summary>
+    Friend Const cCEUnkownLinkFld As Enum_LinkType = Enum_LinkType.enolink
+    Friend Const cCEFile As CESEnum_BaseType = CESEnum_BaseType.esBaseTypeLink
     ''' <summary>Joins an object's two ids in the reference query ("id:baseId", as the core's ESDataRef.getRefInfo_ splits them).</summary>
     Friend Const ES_TAB As String = ":"
     ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.4 finds it (tb.Items("save")).</summary>
