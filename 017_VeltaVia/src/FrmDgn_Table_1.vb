@@ -599,6 +599,14 @@ Errhand:
         grd.SelectedRow(iTo)
     End Sub
 
+    ''' <summary>After fields are listed or another row is chosen: the up and down buttons are on where MoveCurrentRow
+    ''' would move the current row.</summary>
+    Private Sub RefreshState()
+        Dim iRow As Integer = grd.CurrentRowIndex
+        btnUp.Enabled = iRow > m_iOldFldsCount
+        btnDown.Enabled = iRow >= m_iOldFldsCount AndAlso iRow < grd.RowCount - 1
+    End Sub
+
     ''' <summary>A field ticked or cleared, one by one (its check cell) or all at once (the header's check box): the data
     ''' type can be set while some field is ticked.</summary>
     Private Sub grd_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles grd.CellContentClick
