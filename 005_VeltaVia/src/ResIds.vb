@@ -421,6 +421,9 @@ Public Module TextIds
     Public Const gsCustomObjSendMsg As String = "gsCustomObjSendMsg"
     Public Const gsGrdRowCanEditMode As String = "gsGrdRowCanEditMode"
     Public Const pub_ErrMsgBox_NoDataHad As String = "pub_ErrMsgBox_NoDataHad"
+    Public Const pub_ErrMsgBox_Cpation As String = "pub_ErrMsgBox_Cpation"
+    ' frmDgn_Table_1 joins the new fields' names by it (ItemExists, AppItemToList)
+    Public Const pub_ErrMsgBox_TableNames As String = ","
     Public Const pub_I2ErrMsgBox_NoValue As String = "pub_I2ErrMsgBox_NoValue"
     Public Const rptForm_Caption As String = "rptForm_Caption"
     Public Const rptForm_CaptionExpl As String = "rptForm_CaptionExpl"
