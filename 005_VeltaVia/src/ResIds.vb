@@ -589,3 +589,18 @@ Friend NotInheritable Class CLS
         Public Const emServiceRunStatusId As String = "emServiceRunStatusId"
     End Class
 End Class
+
+''' <summary>The template picker of the rule dialogs (frmDgn_Rule_SelTmp): ids of its texts, its tree's icons and class-node
+''' key prefix, its hidden id column's title (each its own name), and the "/" that separates the levels of a class's full
+''' name and of its id path ("/a/b/", trimmed to "a/b"; the same mark frmAdm_StdClass splits a class's full path by).</summary>
+Friend NotInheritable Class ResKey_Rule_Edit
+    Public Const SDC_L000016 As String = "SDC_L000016"
+    Public Const SDC_L000017 As String = "SDC_L000017"
+    Public Const SDC_L000021 As String = "SDC_L000021"
+    Public Const SDC_L000022 As String = "SDC_L000022"
+    Public Const SDC_L000023 As String = "/"
+    Public Const SDC_L000024 As String = "/"
+    Public Const SDC_L000025 As String = "SDC_L000025"
+    Public Const SDC_L000026 As String = "SDC_L000026"
+    Public Const SDC_L000027 As String = "SDC_L000027"
+End Class
