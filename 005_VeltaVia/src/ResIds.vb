@@ -421,6 +421,9 @@ Public Module TextIds
     Public Const gsCustomObjSendMsg As String = "gsCustomObjSendMsg"
     Public Const gsGrdRowCanEditMode As String = "gsGrdRowCanEditMode"
     Public Const pub_ErrMsgBox_NoDataHad As String = "pub_ErrMsgBox_NoDataHad"
+    Public Const pub_ErrMsgBox_Cpation As String = "pub_ErrMsgBox_Cpation"
+    ' frmDgn_Table_1 joins the new fields' names by it (ItemExists, AppItemToList)
+    Public Const pub_ErrMsgBox_TableNames As String = ","
     Public Const pub_I2ErrMsgBox_NoValue As String = "pub_I2ErrMsgBox_NoValue"
     Public Const rptForm_Caption As String = "rptForm_Caption"
     Public Const rptForm_CaptionExpl As String = "rptForm_CaptionExpl"
@@ -575,3 +578,29 @@ Public Module ProcIds
         Return CStr(procId)
     End Function
 End Module
+
+''' <summary>Resource ids of the list pop-up (frmRun_PopList): its tree's root, the expand-all option and its
+''' description, the hidden key column's title.</summary>
+Friend NotInheritable Class CLS
+    Friend NotInheritable Class resStrID
+        Public Const emRoot As String = "emRoot"
+        Public Const emRoport_expendAll As String = "emRoport_expendAll"
+        Public Const emRoport_expendAllDesc As String = "emRoport_expendAllDesc"
+        Public Const emServiceRunStatusId As String = "emServiceRunStatusId"
+    End Class
+End Class
+
+''' <summary>The template picker of the rule dialogs (frmDgn_Rule_SelTmp): ids of its texts, its tree's icons and class-node
+''' key prefix, its hidden id column's title (each its own name), and the "/" that separates the levels of a class's full
+''' name and of its id path ("/a/b/", trimmed to "a/b"; the same mark frmAdm_StdClass splits a class's full path by).</summary>
+Friend NotInheritable Class ResKey_Rule_Edit
+    Public Const SDC_L000016 As String = "SDC_L000016"
+    Public Const SDC_L000017 As String = "SDC_L000017"
+    Public Const SDC_L000021 As String = "SDC_L000021"
+    Public Const SDC_L000022 As String = "SDC_L000022"
+    Public Const SDC_L000023 As String = "/"
+    Public Const SDC_L000024 As String = "/"
+    Public Const SDC_L000025 As String = "SDC_L000025"
+    Public Const SDC_L000026 As String = "SDC_L000026"
+    Public Const SDC_L000027 As String = "SDC_L000027"
+End Class
