@@ -32,17 +32,7 @@ namespace ES_Tests
             db.NewTemplate(st, ref table);
             EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Apple')");
             EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Banana')");
-            foreach (string dbName in new[] { EsDatabase.AppDb, "ESSystem" })
-            {
-                using (DbConnection conn = SqlServerDialectFactory.Instance.CreateConnection())
-                {
-                    conn.ConnectionString = "Initial Catalog=" + dbName;
-                    conn.Open();
-                    DbCommand cmd = conn.CreateCommand();
-                    cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sql", "BriroDor.PostgreSQL.sql"));
-                    cmd.ExecuteNonQuery();
-                }
-            }
+            BriroDorSchema.Load(EsDatabase.AppDb, "ESSystem");
         }
 
         [Fact]

@@ -68,11 +68,16 @@ namespace ObmeNix.Tests
         }
 
         /// <summary>A GET of url (path and query from the web root) in the session: the status code, a new line and the answer.</summary>
-        public string Get(string url)
+        public string Get(string url) { return Send(url, null); }
+
+        /// <summary>A POST of a form (URL-encoded fields) to url in the session, answered as Get.</summary>
+        public string Post(string url, string form) { return Send(url, form); }
+
+        string Send(string url, string form)
         {
             string[] parts = url.Split(new[] { '?' }, 2);
             var output = new StringWriter();
-            HttpContext ctx = Context(parts[0], parts.Length > 1 ? parts[1] : "", output);
+            HttpContext ctx = Context(parts[0], parts.Length > 1 ? parts[1] : "", output, form);
             try
             {
                 var wrapper = new HttpContextWrapper(ctx);
@@ -91,9 +96,9 @@ namespace ObmeNix.Tests
             }
         }
 
-        HttpContext Context(string path, string query, TextWriter output)
+        HttpContext Context(string path, string query, TextWriter output, string form = null)
         {
-            var ctx = new HttpContext(new Browser(path, query, output));
+            var ctx = new HttpContext(new Browser(path, query, output, form));
             // The application instance that hosts the request, as ASP.NET hands it (the controllers read its context).
             var app = new ObmeNix.MvcApplication();
             typeof(HttpApplication).GetField("context", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(app, ctx);
@@ -104,12 +109,21 @@ namespace ObmeNix.Tests
             return ctx;
         }
 
-        /// <summary>A request of a phone's browser (its User-Agent, which the mobile pages read).</summary>
+        /// <summary>A request of a phone's browser (its User-Agent, which the mobile pages read), a POST where it sends a form.</summary>
         class Browser : SimpleWorkerRequest
         {
-            public Browser(string page, string query, TextWriter output) : base(page, query, output) { }
+            readonly byte[] m_form;
+            public Browser(string page, string query, TextWriter output, string form) : base(page, query, output)
+            {
+                m_form = form == null ? null : System.Text.Encoding.UTF8.GetBytes(form);
+            }
+            public override string GetHttpVerbName() { return m_form == null ? "GET" : "POST"; }
+            public override byte[] GetPreloadedEntityBody() { return m_form; }
+            public override bool IsEntireEntityBodyIsPreloaded() { return true; }
             public override string GetKnownRequestHeader(int index)
             {
+                if (m_form != null && index == HeaderContentType) return "application/x-www-form-urlencoded; charset=utf-8";
+                if (m_form != null && index == HeaderContentLength) return m_form.Length.ToString();
                 return index == HeaderUserAgent ? "Mozilla/5.0 (Linux; Android 10) Mobile" : base.GetKnownRequestHeader(index);
             }
         }

@@ -14,7 +14,7 @@ namespace ObmeNix.Tests
 {
     /// <summary>
     /// The ES databases of ES.Tests (EsDatabase) with a WeChat Work app and a DingTalk app of the application registered
-    /// in ESSystem, and a copy of 031_ObmeNix/web (its Web.config naming the application's database) started through
+    /// in ESSystem and BriroDor's official-account tables, and a copy of 031_ObmeNix/web (its Web.config naming the application's database) started through
     /// start-obmenix.sh.
     /// </summary>
     public class Site : EsDatabase, IDisposable
@@ -31,6 +31,8 @@ namespace ObmeNix.Tests
                 + AppId + ", '" + CorpId + "', " + WxAgentId + ", 'tests', 'secret', '" + Token + "', '" + AesKey + "', 0)");
             Exec(Dba("ESSystem"), "insert into ES_DingApp (Id, AppId, CorpId, AgentId, DingAppName, Secret, AppKey) values (1, "
                 + AppId + ", 'dingcorp', " + DingAgentId + ", 'tests ding', 'secret', 'dingkey')");
+            // The official accounts' tables (BriroDor), in the databases that connStrEsMp names.
+            BriroDorSchema.Load(AppDb, "ESSystem");
             string repo = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(repo, "Backend.sln"))) repo = Path.GetDirectoryName(repo);
             m_run = Path.Combine(Path.GetTempPath(), "obmenix-test-" + Guid.NewGuid().ToString("N").Substring(0, 8));

@@ -188,6 +188,33 @@ namespace ObmeNix.Tests
         }
 
         [Fact]
+        public void OfficialAccount_SavedIsListedForTheApplication_AndAMenuItemSavedIsListedOnItsMenuPage()
+        {
+            var u = site.NewUserInRole("pw-6", "Administrators");
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string name = site.Unique("mp");
+            // The fields of the account's form (Main/EditWxMp), posted to SaveWxMp.
+            string page = site.Pages.Post("Main/SaveWxMp", "Id=0&EsAppId=" + EsDatabase.AppId + "&Url=u&Name=" + name
+                + "&MpType=1&WxAccount=acc&WxAppId=" + name + "&WxAppSecret=s&Token=t&EncodingAESKey=k&DefaultReply=");
+            Assert.True(page.StartsWith("200") && page.Contains("<div id=\"name\">" + name + "</div>"), page);
+            page = site.Pages.Get("Main/ShowMpList");
+            var link = System.Text.RegularExpressions.Regex.Match(page, "Main\\?mpId=([0-9]+)\">" + name + "</a>");
+            Assert.True(link.Success, page);
+            string mpId = link.Groups[1].Value;
+            page = site.Pages.Get("Main/Index?mpId=" + mpId);
+            Assert.True(page.StartsWith("200") && page.Contains("<h1 id=\"name\">" + name + "</h1>"), page);
+
+            // A menu item of the menu page's form, saved (SaveMenu answers the account's menu tree), is listed there;
+            // sending the menu to WeChat (CreateMenu) would go to WeChat's server, which can't be had.
+            var saved = JObject.Parse(site.Pages.Post("Main/SaveMenu?mpId=" + mpId, "WxMpId=" + mpId + "&Name=Orders&SuperId=0&MenuType=0&LinkUrl=")
+                .Split(new[] { '\n' }, 2)[1]);
+            Assert.True((int)saved["ErrNumber"] == 0, saved.ToString());
+            Assert.Equal("Orders", (string)saved["data"][0]["text"]);
+            page = site.Pages.Get("Main/ManageMenu?mpId=" + mpId);
+            Assert.True(page.StartsWith("200") && page.Contains(" Orders "), page);
+        }
+
+        [Fact]
         public void EachPageWithoutPostedData_RendersBehindTheLogin()
         {
             var u = site.NewUserInRole("pw-9", "Administrators");
@@ -199,7 +226,7 @@ namespace ObmeNix.Tests
             {
                 if (url.Trim() == "") continue;
                 string page = site.Pages.Get(url);
-                if (!page.StartsWith("200") || !page.Contains("</"))
+                if (!page.StartsWith("200") || !page.Contains("</") || page.Contains("does not exist"))
                     failed.Add(url + ": " + page.Substring(0, Math.Min(page.Length, 1500)));
             }
             Assert.True(failed.Count == 0, string.Join("\n", failed));

@@ -39,6 +39,9 @@ create table if not exists WxMp (
 
 create or replace view ViewWxMp as select * from WxMp;
 
+-- An account's default reply (ExWxReplyConfigManager, in ESSystem), keyed by the account's Id.
+create or replace view ViewWxReplyConfig as select Id, DefaultReply from WxMp;
+
 create table if not exists WxMenu (
     Id serial primary key, WxMpId int, Name varchar(100), SuperId int default 0, MenuType int, LinkObjId int,
     LinkObjName varchar(100), LinkUrl varchar(500), OrderNo int, Level int);
