@@ -57,6 +57,7 @@ Public Class DialogTests
     Public Sub InsertRowsRefusesANumberBelowOneAndStaysOpen()
         Dim f As New ObtaTor.frmRun_InsertRow()
         Dim messages As Integer = 0
+        Dim shown As String = ""
         Dim stayedOpen As Boolean
         WhenShown(f, Sub()
                          ' The message box the dialog shows is closed as the user would close it.
@@ -64,6 +65,10 @@ Public Class DialogTests
                          AddHandler closer.Tick, Sub()
                                                      For Each m As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot f).ToArray()
                                                          messages += 1
+                                                         ' The message box's text (Mono keeps it in a field of its form).
+                                                         For Each fi In m.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                                                             If fi.FieldType Is GetType(String) Then shown &= CStr(fi.GetValue(m))
+                                                         Next
                                                          m.Close()
                                                      Next
                                                  End Sub
@@ -79,6 +84,8 @@ Public Class DialogTests
         Assert.Equal(DialogResult.OK, f.ShowAndReturn("insert rows", False, num, atDown))
         Assert.True(stayedOpen)
         Assert.Equal(1, messages)
+        ' The message is read from the string table.
+        Assert.Contains("插入的行数不能小于 1。", shown)
         Assert.Equal(2, num)
     End Sub
 

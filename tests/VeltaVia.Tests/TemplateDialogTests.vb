@@ -26,12 +26,13 @@ Public Class TemplateDialogTests
         tmps.Add(first.RtId, first)
         tmps.Add(second.RtId, second)
 
-        Dim nodes As New List(Of String)
+        Dim nodes As New List(Of String), texts As New List(Of String)
         Dim dlg As New frmDgn_TmpSelect()
         AddHandler dlg.Shown, Sub()
                                   Dim tv As Ocx11.MyTree = CType(dlg.Controls.Find("tv", True).Single(), Ocx11.MyTree)
                                   For Each node As TreeNode In tv.Nodes
                                       nodes.Add(node.Name)
+                                      texts.Add(node.Text)
                                   Next
                                   Ok(dlg)
                               End Sub
@@ -41,6 +42,8 @@ Public Class TemplateDialogTests
         Assert.Equal(second.Name, rtName)
         ' No recent templates: the tree begins with "all"; the unclassified ones stand under "nirvana".
         Assert.Equal({CESEXPRESSION.TMP_MODE_ALL, CESEXPRESSION.TMP_MODE_NIRVANA}, nodes.ToArray())
+        ' Their captions come from the library's string table.
+        Assert.Equal({"所有模板", "未分类模板"}, texts.ToArray())
 
         dlg = New frmDgn_TmpSelect()
         AddHandler dlg.Shown, Sub() Ok(dlg)
