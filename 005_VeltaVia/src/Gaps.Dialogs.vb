@@ -11,6 +11,14 @@ Friend Module DialogConst
     Friend Const gc_sLanguageEmpty As String = "gc_sLanguageEmpty"
     Friend Const gc_sLanguageBadName As String = "gc_sLanguageBadName"
     Friend Const FILE_DGNSYSVAR As String = "FILE_DGNSYSVAR"
+    ''' <summary>ErrorControl.ErrMsg under the bare name the dialogs call (the core's xlFunc.errMsg is imported too).</summary>
+    ''' <summary>The template opener's tree (frmDgn_TmpOpen): the mark that ends the ids in goUser.RecentDgnTmps ('ids|names',
+    ''' as the core's ESUser.AddRecentTmp writes it), also the key of the node of templates with no class; the recent node's key.</summary>
+    Friend Const ActViewClsNoSubClass As String = "|"
+    Friend Const ActViewClsRecent As String = "ActViewClsRecent"
+    Friend Function ErrMsg(number As Integer, ParamArray params() As Object) As String
+        Return ErrorControl.ErrMsg(number, params)
+    End Function
 End Module
 
 ''' <summary>The ids of the page-setup dialog's column titles and of its list of print variables (frmDgn_PrintProp).</summary>
@@ -122,7 +130,32 @@ Friend Module TablesDesignerKeys
     Friend Const TB_LOADTABLE As String = "TB_LOADTABLE"
     Friend Const TB_RECREATERSTER As String = "TB_RECREATERSTER"
     Friend Const TB_SAVE_STRC As String = "TB_SAVE_STRC"
+    ''' <summary>The tree's node keys (frmDgn_Tables.9's NodeKey and SplitNodeKey_ take each as one character): the head
+    ''' before the node type and the mark before the real key, as TvNodeKey.NodeKey writes them ("x3_A").</summary>
+    Friend Const TVKEY_TP_HEAD As String = "x"
+    Friend Const TVKEY_TP_REAL As String = "_"
+    ''' <summary>A field looked up by its id (a merged field's MergeDependFld, the grid's field-id column 17): "F" and the
+    ''' id, the key the core's ESRtFields.Item takes for a field by id.</summary>
+    Friend Const CHR_TabGroupFldPrefix As String = "F"
+    Friend Const MyGrid_FldKey As String = "F"
+    ''' <summary>A field with no link (its LinkType), and a domain's file base type (the core names files, attachments and
+    ''' links esBaseTypeLink).</summary>
+    Friend Const cCEUnkownLinkFld As Enum_LinkType = Enum_LinkType.enolink
+    Friend Const cCEFile As CESEnum_BaseType = CESEnum_BaseType.esBaseTypeLink
+    ''' <summary>Joins an object's two ids in the reference query ("id:baseId", as the core's ESDataRef.getRefInfo_ splits them).</summary>
+    Friend Const ES_TAB As String = ":"
+    ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.4 finds it (tb.Items("save")).</summary>
+    Friend Const tb_btn_Save As String = "save"
 End Module
+
+''' <summary>The table designer's toolbar specs (frmDgn_Tables.9): items joined by "~", each "key,caption|icon,tooltip"
+''' (m_arrToolbar, as its builder writes them), so an item's key ends at the first comma; names joined for a prompt.</summary>
+Friend NotInheritable Class ESKey
+    Public Const SPLIT_KEY_STRING As String = "~"
+    Public Const SPLIT_KEY_BACKSLASH As String = ","
+    Public Const SPLIT_KEY_COMMA As String = ","
+    Public Const SEPARATOR_COMMA As String = ","
+End Class
 
 ''' <summary>The run-time pickers' names (frmRun_PopTree, frmRun_PopList): the local table of a tree's nodes that the core's
 ''' ESStdTreeRepo.CreateLocalData makes ("Tree_" and the tree's id; key, text, parent key) and the child count the picker
@@ -141,7 +174,26 @@ Friend Module PopConst
     Friend Const RUN_SELECTTREE_SPLITERSTR As String = "|"
     Friend Const RUN_SELECTTREE_STARTSTR As String = RUN_SELECTTREE_SPLITERSTR
     Friend Const RUN_SELECTTREE_ENDSTR As String = RUN_SELECTTREE_SPLITERSTR
+    ''' <summary>The list's lazily loaded tree (frmRun_PopList): its root's key, and the text of the stand-in child that
+    ''' frmRun_PopList.2 adds under a node whose children are not loaded yet ("True").</summary>
+    Friend Const c_sListRoot As String = RUN_SELECTTREE_ROOT
+    Friend Const c_sWaiting As String = "True"
+    ''' <summary>Ends the key of that stand-in child (its parent's key and this mark, so no real node has it).</summary>
+    Friend Const gc_KeySplitChar As String = RUN_SELECTTREE_SPLITERSTR
 End Module
+
+''' <summary>The list pop-up's filter pieces (frmRun_PopList): a condition item's operator (the core's
+''' CESType_DataFilterCondItem.op, "=" by default) and the join of a filter's conditions (its root's op, "and", as the
+''' core's ESStdListRepo reads it).</summary>
+Friend NotInheritable Class BaseQry
+    Public Const c_sEq As String = "="
+    Public Const c_sAnd As String = "and"
+End Class
+
+''' <summary>A filter condition's comparison in the filter XML (frmRun_PopList), as the core's Std.GetXmlCondSql reads "op".</summary>
+Friend Enum QryType
+    Eq = CESEnum_CompOp.opEqual
+End Enum
 
 ''' <summary>The view designer's ids (frmDgn_View): its texts are the string table's from 37000 on, the number of the
 ''' error each reports (Err.Raise(37033, , LoadResString(g_iBaseCtlResMin + 33 …))).</summary>
@@ -316,12 +368,29 @@ Friend NotInheritable Class CESEnum_xmlAttr
     Public Const id As String = "id"
 End Class
 
+''' <summary>The template import's XPath to a child element by its Name (frmDgn_TmpImport closes it with the name and "']"):
+''' a table under ESRtTables (the core's ESRtTable.ToXml writes Table Name=…), a domain under a table.</summary>
+Friend Module TmpImportConst
+    Friend Const System_Renamed As String = "*[@Name='"
+End Module
+
 ''' <summary>The table designer's word lookup (frmDgn_Tables: its toolbar's and tree menu's keys "Edit", "Save As" …): the
 ''' word in the user's language from the string table, which is not in the repository, so the word itself.</summary>
 Friend NotInheritable Class Lan
     Friend Shared Function Lookup(ByVal word As String) As String
         Return ResourceControl.LoadResString(word, word)
     End Function
+End Class
+
+''' <summary>The separators of the system variables' names and keys, as the core's cExpressionWrapper.GetSysVar joins them (frmDgn_TmpProp).</summary>
+Friend NotInheritable Class PubConst
+    Public Const sFlag3 As String = ","
+    Public Const sFlag4 As String = ","
+End Class
+
+''' <summary>The delegates the dialogs hand to BeginInvoke (frmDgn_TmpSave).</summary>
+Friend NotInheritable Class PubDelegate
+    Friend Delegate Sub dl_0()
 End Class
 
 ''' <summary>The rule input dialog's lists (frmRun_RuleInput), as the core's cRuleAgent writes and reads them: the inputs
@@ -342,4 +411,20 @@ Friend Module ListFillMarks
     Friend Const gc_sSubFldSplitFlag As String = REC_SEPARATE
     Friend Const gc_sIDSplitFlag As String = FLDITM_SEPARATE
     Friend Const gc_sFldSplitFlag As String = FLDITM_SEPARATE
+End Module
+
+Namespace Global.ESBasic
+    ''' <summary>The separators the template properties' unit picker splits its record by (frmDgn_TmpProp.5:
+    ''' "id~name;id~name…", as its comment gives it).</summary>
+    Friend NotInheritable Class Constants
+        Friend NotInheritable Class SplitChar
+            Friend Const ItemSplitChar As String = "~"
+        End Class
+    End Class
+End Namespace
+
+''' <summary>The table dialog's separator of a data domain's match words (frmDgn_Table_1), as the core's
+''' ESDataDomainRepo splits MatchPattern.</summary>
+Friend Module Table1Const
+    Friend Const ESKeySpliter As String = ","
 End Module
