@@ -9,7 +9,8 @@ using System.Text.RegularExpressions;
 
 public partial class cTmpRepo:cBORepo
 {
-    ESDataRef dataRefMgr = new ESDataRef();
+    // The reference helper that Connect joins to this repository's connection and transaction (cTmpRepo.cs).
+    ESDataRef dataRefMgr => Helper;
 
     void SetPropValues(cTmp x)
     {

@@ -120,5 +120,31 @@ namespace ES_Tests
             Assert.False(repo.HasCheckoutRC(db.Unique("rt"), ref names));
             Assert.Equal("", names);
         }
+
+        /// <summary>A template's index and a grant saved as the designers save its properties (SaveTmpIndex,
+        /// frmDgn_TmpProp): both read back, and the index's reference to its field is recorded.</summary>
+        [Fact]
+        public void ATemplatesIndexAndGrantSaveWithTheirReferences()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            cTmp t = db.NewTemplate(db.As(u), ref table);
+            cTmpRepo repo = new cTmpRepo();
+            repo.Connect(db.As(u), "", "");
+            cTmp tp = repo.GetOne(t.RtId);
+            tp.IndexType = 1;
+            tp.IndexSpec = "<T" + table.Id + ".F" + table.Fields[0].Id + ">";
+            tp.Acl.Add(new cBOAci { AuthBy = 1, UserId = u.Id, R = true });
+            Assert.True(repo.UpdateProp(ref tp, true, false, true, false), repo.ErrDescription);
+
+            repo = new cTmpRepo();
+            repo.Connect(db.As(u), "", "");
+            cTmp saved = repo.GetOneByName(t.Name);
+            Assert.Equal(tp.IndexSpec, saved.IndexSpec);
+            Assert.Contains(saved.Acl, a => a.UserId == u.Id && a.R);
+            IESRecordset rs = db.Dba().ExecQuery("select ObjType, ObjId from ES_DataRef where RefType = 17 and RefId = '" + t.RtId + "' order by ObjType");
+            Assert.Equal(2, rs.rowCount);
+            Assert.Equal(table.Id, rs.get_fieldsInt("ObjId"));
+        }
     }
 }
