@@ -165,8 +165,8 @@ Public Class frmDm_DocRelaRepCase
             End If
 
             ' The case is opened only if MarkOpen returns True.
-            If CesControl.MarkOpen(sRcId) Then
-                CesControl.OpenCase(sRcId)
+            If CesControl.MarkOpen(sRcId, "", True, True) Then
+                CesControl.OpenCase(sRcId, True)
             End If
             
 
