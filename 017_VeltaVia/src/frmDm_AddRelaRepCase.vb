@@ -204,10 +204,10 @@ Public Class frmDm_AddRelaRepCase
 
             If sRcIds = "" Then
                 If UoResult.MultiChecked And bSelected = False Then
-                    EchoMsg(LoadResString(6053, New String() {"案件"}))
+                    EchoMsg(ErrorControl.GetErrMsg(LoadResString(6053), "案件"))
                     Exit Sub
                 Else
-                    EchoMsg(LoadResString(6055, New String() {"案件"}), , LoadResString(6056))
+                    EchoMsg(ErrorControl.GetErrMsg(LoadResString(6055), "案件"), , LoadResString(6056))
                     Exit Sub
                 End If
             End If
