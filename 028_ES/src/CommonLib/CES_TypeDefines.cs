@@ -323,6 +323,8 @@ namespace CommonLib
         TermTask = 6,     // 6 流转到终止节点的任务
         /// <summary>ModMain_new's name of the joint task.</summary>
         joint = JointTask,
+        /// <summary>frmDgn_wfIn's name of the other task it edits beside the embedded one: the task to the end node.</summary>
+        eWfNodeType = TermTask,
     }
 
     // 业务记录状态
