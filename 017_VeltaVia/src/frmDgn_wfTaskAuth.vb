@@ -117,9 +117,9 @@ Partial Friend Class frmDgn_wfTaskAuth
                 iRow = grd.FindRow(CESEnum_GrdCol.RoleName, strRoleNames(lngCount))
                 If iRow < 0 Then
                     grd.RowCount = grd.RowCount + 1
-                    ' The first SetRow argument is skipped, so values fill columns 1 to 5 in
+                    ' The check cell (column 0) starts unchecked, and the values fill columns 1 to 5 in
                     ' CESEnum_GrdCol order. New rows start at scope 0 with no departments.
-                    grd.SetRow(grd.RowCount - 1, , strRoleNames(lngCount), CInt(strRoleIDs(lngCount)), 0, "", "")
+                    grd.SetRow(grd.RowCount - 1, False, strRoleNames(lngCount), CInt(strRoleIDs(lngCount)), 0, "", "")
                 End If
             Next
         End If
@@ -192,7 +192,7 @@ Partial Friend Class frmDgn_wfTaskAuth
                         Exit For
                     End If
                 Next
-                grd.SetRow(lngCount2, , strRoleName, tmpRole.RoleId, CInt(tmpRole.DeptScope), tmpRole.DeptNames, tmpRole.DeptIds)
+                grd.SetRow(lngCount2, False, strRoleName, tmpRole.RoleId, CInt(tmpRole.DeptScope), tmpRole.DeptNames, tmpRole.DeptIds)
             Next
         End If
         Exit Sub
