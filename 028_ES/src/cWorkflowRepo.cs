@@ -83,6 +83,16 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The RtId of task tId (the template whose workflow holds it), as the transfer task dialog takes its target's;
+    /// "" when there is no such task.
+    /// </summary>
+    public string GetTaskRtId(int tId)
+    {
+        cWfTask t = GetOneTask(tId);
+        return t == null ? "" : t.RtId;
+    }
+
+    /// <summary>
     /// The tasks of a comma list of task ids.
     /// </summary>
     public cWfTasks GetTasksByTids(string tIds)
@@ -585,6 +595,28 @@ public class cWorkflowRepo : BOSet1
         if (rules == null)
             SetErr(repo.ErrDescription, CESEnum_ErrType.Customed);
         return rules;
+    }
+
+    /// <summary>
+    /// The fields of template rtId as data-transfer targets, one a field (its table's name, its id and name), as the
+    /// transfer and joint task dialogs list them; null when the tables can't be read.
+    /// </summary>
+    public cWftDataTrans GetDtFlds(string rtId)
+    {
+        ClearErr();
+        ESRtTableRepo repo = new ESRtTableRepo();
+        repo.JoinTrans(this);
+        ESRtTables tabs = repo.GetAll(rtId);
+        if (tabs == null)
+        {
+            SetErr(repo.ErrDescription, CESEnum_ErrType.Customed);
+            return null;
+        }
+        cWftDataTrans flds = new cWftDataTrans();
+        foreach (ESRtTable t in tabs)
+            foreach (ESRtField f in t.Fields)
+                flds.Add(new CESType_wftDataTran { DtName = t.Name, RtfIdTo = f.Id, RtfNameTo = f.Name });
+        return flds;
     }
 
     /// <summary>
