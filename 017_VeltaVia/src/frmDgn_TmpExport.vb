@@ -571,7 +571,7 @@ ErrorHandler:
 		
 		'导出文件
 		sFilePath = m_sTruePath & "\" & ModPubFunc.ReplaceFileName(oTmp.RtName)
-        If Not m_oRtRepo.GetTmpFile(oTmp.RtId, sFilePath, , g_oEMnew.xlFileFormat) Then
+        If Not m_oRtRepo.GetTmpFile(oTmp.RtId, sFilePath, "", g_oEMnew.xlFileFormat) Then
 			Err.Raise(m_oRtRepo.ErrNumber,  , m_oRtRepo.ErrDescription)
         End If
         AddExportResult(ResourceControl.LoadResString(5402), ResourceControl.LoadResString(5403))
