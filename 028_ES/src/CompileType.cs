@@ -802,6 +802,8 @@ public enum CESEnum_PicOrLink : int {
     none = 0,
     ePic = 1,
     eLink = 2,
+    /// <summary>A column of several files (VeltaVia's Uo_PageData; 3 as the add-in's CESEnum_PicOrLink numbers it).</summary>
+    EMultiLink = 3,
 }
 public enum CESEnum_PromptPrint : int {
     SaveNoPrint = 0,
