@@ -551,7 +551,7 @@ ErrorHandler:
 		
 		On Error GoTo ErrorHandler
 		
-		xml = oTmp.ToXml()
+		xml = oTmp.ToXml(m_sTruePath)
 		If xml = "" Then GoTo ErrorExit
 		
 		oSpec = m_oXml.CreateElement("tmp")
@@ -734,7 +734,7 @@ ErrorHandler:
 		
 		On Error GoTo ErrorHandler
 		
-		xml = oTmp.ToXml()
+		xml = oTmp.ToXml(m_sTruePath)
 		If xml = "" Then GoTo ErrorExit
 		
 		oSpec = m_oXml.CreateElement("tmp")
