@@ -606,7 +606,7 @@ ErrHandle:
 
         Call m_oRtRepo.Connect(g_newConnState, "", "")
         '将模板转换成XML
-        Dim sOldRtXml As String = m_oOldTmp.ToXml()
+        Dim sOldRtXml As String = m_oOldTmp.ToXml(g_newConnState.loginInfo.workDir)
         Call oXmlDoc.LoadXml(sOldRtXml)
         oRtNode = oXmlDoc.DocumentElement
         If oRtNode Is Nothing Then
@@ -645,7 +645,7 @@ ErrHandle:
         Call oRtNode.SetAttribute("ClassId", CStr(m_iClassIdSelected))
         Call oRtNode.SetAttribute("ClassNamePath", m_sClassNameSelected)
         '先保存xml, 取表单
-        If Not m_oRtRepo.FromSXml(oRtNode.OuterXml, m_oTmp) Then
+        If Not m_oRtRepo.FromSXml(oRtNode.OuterXml, g_newConnState.loginInfo.workDir, m_oTmp) Then
             Err.Raise(m_oRtRepo.ErrNumber, , m_oRtRepo.ErrDescription)
         End If
         m_sRtId = m_oTmp.RtId
