@@ -605,7 +605,7 @@ L0:
 				' iTmp still counts it, so the numbers shown can have gaps.
 				oRtTable = oRtTables.Item(oTmpNode.GetAttribute(CStr(CESEnum_xmlAttr.RtTableName)))
 				If oRtTable Is Nothing Then Continue For
-				If Not oRtRepo.FldPropFromSXml(oTmpNode.OuterXml, oRtTable) Then
+				If Not oRtRepo.FldPropFromSXml(oTmpNode.OuterXml, m_sFolder, oRtTable) Then
 					m_sErrText = m_sErrText & ErrorControl.GetErrMsg(ResourceControl.LoadResString(28801), oRtTable.Name) & vbCr & "错误为：" & oRtRepo.ErrDescription & vbCr
 				Else
 					Call AddImportResult(Space(4) & CStr(iTmp) & ResourceControl.LoadResString(28816) & ErrorControl.GetErrMsg(ResourceControl.LoadResString(28817), oRtTable.Name), ResourceControl.LoadResString(28818))
