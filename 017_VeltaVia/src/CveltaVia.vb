@@ -63,7 +63,7 @@ Partial Public Class CveltaVia
 
             If Not isNextOne Then ExitExcelEditMode()
 
-            BeginShowMsg(LoadResString(CtrlCode.PromptMsgHeader), "新建文件，请稍候…")
+            BeginShowMsg("新建文件，请稍候…")
             bScrUpdate = g_oOperator.GetScreenUpdating(False)
             If Not g_oEMnew.CaseNew(rtId, _
                                     strFile, strWfPassName, strWfPassType, _
@@ -240,7 +240,7 @@ Partial Public Class CveltaVia
 
             If Not nextNew Then ExitExcelEditMode()
 
-            If showPromptMessage Then BeginShowMsg(LoadResString(CtrlCode.PromptMsgHeader), ResString.GetResString("CESCaseS_NoFDoc"))
+            If showPromptMessage Then BeginShowMsg(ResString.GetResString("CESCaseS_NoFDoc"))
             bScrUpdate = g_oOperator.GetScreenUpdating(False)
 
             Dim oLastBook As XlCaseBook = Nothing

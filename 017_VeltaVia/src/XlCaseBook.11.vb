@@ -106,7 +106,7 @@ Partial Friend Class XlCaseBook
                                 ' Each memo cell is cleared at its own stored position unless the
                                 ' caller already cleared the area.
                                 oRngTmp = GetXlRngOnFld_(fld, style, 1, curR, 1, curC)
-                                Rule_clearRng(Nothing, oRngTmp)
+                                Rule_clearRng(Nothing, oRngTmp, False, True, True)
                             End If
 
                             val = rows(i, j)

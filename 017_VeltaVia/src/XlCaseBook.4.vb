@@ -304,9 +304,11 @@ L1:
 
     Private Sub Rule_initAgent_()
         m_oRuleAgent = New cRuleAgent
+        Dim rules As New cRules
+        rules.AddRange(m_oRuleQrys)
         With m_oRuleAgent
             .Connect(g_newConnState, "", m_conn)
-            .InitForApp(m_sRtId, g_newConnState.loginInfo.userId, m_sRcId, m_sKk, m_sWftName, Nothing, m_oRuleQrys)
+            .InitForApp(m_sRtId, g_newConnState.loginInfo.userId, m_sRcId, m_sKk, m_sWftName, Nothing, rules)
         End With
     End Sub
 

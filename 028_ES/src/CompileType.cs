@@ -655,7 +655,7 @@ public enum CESEnum_KeyName : int {
     ById = esById, CESKN_Id = esById, ByPrimaryKey = esById, No = esByNo,
     ecKN_Id = esById, // ObmeNix's spelling
     // VeltaVia's facade
-    eId = esById,
+    eId = esById, KeyNo_rt = esById, // the new-case right by the template's id (rtId)
 }
 public enum CESEnum_LineCap : int {
     None = 0,
