@@ -127,7 +127,7 @@ Partial Public Class CveltaVia
                     Dim bIsClose As Boolean
                     If oXlBook.ActT.Style <> CESEnum_TabStyle.simple Then bIsClose = True
                     oXlBook.Rule_GetRepVar(porpStdCond, oXlBook.ActT.TabId, bIsClose, oXlBook.ActiveRng, True)
-                    Dim iRecordset As IESRecordset = oXlBook.RuleAgent.ApplySimple(porpStdCondSpec, FilterStyle.fsAndCriteria, FromType.ftStrings, "", "", "", "", Nothing)
+                    Dim iRecordset As IESRecordset = oXlBook.RuleAgent.ApplySimple(porpStdCondSpec)
                     Dim stdTmp As ESRtFldStd
                     Dim iStdId As Integer
 
