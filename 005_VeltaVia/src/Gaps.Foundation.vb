@@ -314,6 +314,8 @@ Friend Module CaseBookConst
     ''' <summary>Where the case book's errors happened: its module, and ExecTimeQry (its timed query).</summary>
     Friend Const cModName As String = "XlCaseBook"
     Friend Const cProcExecTimeQry As String = "ExecTimeQry"
+    ''' <summary>The folder separator of a file's path; the case book names a linked file by what follows the last one.</summary>
+    Friend Const cResFileDeli As String = "\"
 End Module
 
 ''' <summary>The rules the facade lists for running by hand: query rules run manually and update rules run manually (the

@@ -191,7 +191,7 @@ public enum CESEnum_BaseType : int {
     // VeltaVia's table, field and rule dialogs' names
     enumDateTime = esBaseTypeDate, enumDouble = esBaseTypeNum, enumLong = esBaseTypeNum, enumString = esBaseTypeString, esbt_Currency = esBaseTypeNum, esbt_Date = esBaseTypeDate, esbt_Integer = esBaseTypeNum, dtDate = esBaseTypeDate, dtDecimal = esBaseTypeNum, dtInteger = esBaseTypeNum, dtMoney = esBaseTypeNum, dtString = esBaseTypeString, DateType = esBaseTypeDate, TextType = esBaseTypeNText, FormatText = esBaseTypeNText, ESEnum_BaseType_Date = esBaseTypeDate, ESEnum_BaseType_Number = esBaseTypeNum, eBhString = esBaseTypeString, Picture = esBaseTypePic, cCEPIC = esBaseTypePic,
     // The other names of VeltaVia's case book and facade: files and links, pictures, long text, fingerprints.
-    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink,
+    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink, FILE_NAME = esBaseTypeLink,
     image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
     ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
     PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
@@ -438,6 +438,8 @@ public enum CESEnum_ExportFileType : int {
     Word = WordOrExcelOnly,
     // the template properties (frmDgn_TmpProp)
     ExportExcel = WordOrExcelOnly, ExportPDF = PdfOnly, ExportPDFAndExcel = All,
+    // the facade's case export: a PDF beside the book (XPdf) or the PDF alone (Otif deletes the book's copy)
+    XPdf = All, Otif = PdfOnly,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
