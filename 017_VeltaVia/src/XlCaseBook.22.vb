@@ -390,7 +390,7 @@ errH:
         End If
         Exit Sub
 errHandler:
-        Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, XLSESKERM, True)
+        Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, cModName, True)
         Resume errH
     End Sub
 

@@ -93,6 +93,8 @@ namespace CommonLib
         eDataInCommandList = 2,   // 命令列表临时数据文件
         eDataInLocalDB = 3,     // 本机数据库
         MainDb = eDataInServerDB,
+        // VeltaVia's case book before a save: the values in the book's cells, not the server's (its rule variables)
+        DBCtlsInBook_NoCurRowInGrids_NoSubTabs_NoSubResult = eDataInLocalDB,
     }
 
     public enum Enum_DataRef_ObjType

@@ -366,6 +366,8 @@ namespace ESBasic.RuleConfigExp
         Qry = eRecQryOpen, // ObmeNix's spelling
         // VeltaVia's facade: a template opened in design (TmpOpen_)
         URecType_Tmp = eRecTmpOpen,
+        // VeltaVia's facade: a template a case was filled from (SaveURecent_case checks RecentFillTmps, which this kind writes)
+        RecT_ot = eRecTmpNewCase,
         // VeltaVia's dialogs: a template opened, imported or saved in design; copying rights from; a linked template
         emUdType_dgntmps = eRecTmpOpen, URecTmp = eRecTmpOpen, URT_DTREAL = eRecTmpOpen, uTmp = eRecTmpCopyAuthFm, eObjectSelectRecently = eRecTmpLink,
     }
