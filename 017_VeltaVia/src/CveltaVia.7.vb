@@ -277,6 +277,15 @@ Partial Public Class CveltaVia
         Call ExecUpdate(ruleName)
     End Sub
 
+    ''' <summary>Runs the update rules named (the rule dialog's names) on the active case, and opens the cases they hand back.</summary>
+    Public Function ExecUpdate(ByVal ruleNames As String) As Boolean
+        Dim openIds As String = ""
+        Dim cancel As Boolean
+        CType(m_oActBook, XlCaseBook).ExecURule(ruleNames, openIds, cancel)
+        CaseNeedQuickOpen_(openIds)
+        Return Not cancel
+    End Function
+
     '获取执行的相关状态
     '参数说明:
     '   bookType    工作簿类型
