@@ -299,6 +299,11 @@ SetMenu:
 
     End Sub
 
+    ''' <summary>The file list's choice: a file chosen to be opened (Value True) opens in its program; a row only selected does nothing here.</summary>
+    Private Sub OnFileChoosed(ByVal arg As KeyValuePair(Of String, Boolean))
+        If arg.Value Then OpenFileWithDefaultApp(arg.Key)
+    End Sub
+
     ''' <summary>
     ''' 通过指纹获取信息
     ''' </summary>

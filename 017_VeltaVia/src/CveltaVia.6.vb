@@ -490,4 +490,11 @@ ErrDeal:
         End If
 
     End Sub
+
+    ''' <summary>A field's initial value for the case opened next (a link's values, the VBA interface's init data): the
+    ''' active case is the source (CVbaPub.InitRt), the pair is kept for TransData.</summary>
+    Friend Sub AddInitData(ByVal destFld As String, ByVal srcField As Object, Optional ByVal isValue As Boolean = False)
+        m_oCVbaPub.InitRt(m_oActBook.RtId, m_oActBook.Tables)
+        m_oCVbaPub.PushFldsPair(destFld, srcField, isValue)
+    End Sub
 End Class
