@@ -191,10 +191,11 @@ public enum CESEnum_BaseType : int {
     // VeltaVia's table, field and rule dialogs' names
     enumDateTime = esBaseTypeDate, enumDouble = esBaseTypeNum, enumLong = esBaseTypeNum, enumString = esBaseTypeString, esbt_Currency = esBaseTypeNum, esbt_Date = esBaseTypeDate, esbt_Integer = esBaseTypeNum, dtDate = esBaseTypeDate, dtDecimal = esBaseTypeNum, dtInteger = esBaseTypeNum, dtMoney = esBaseTypeNum, dtString = esBaseTypeString, DateType = esBaseTypeDate, TextType = esBaseTypeNText, FormatText = esBaseTypeNText, ESEnum_BaseType_Date = esBaseTypeDate, ESEnum_BaseType_Number = esBaseTypeNum, eBhString = esBaseTypeString, Picture = esBaseTypePic, cCEPIC = esBaseTypePic,
     // The other names of VeltaVia's case book and facade: files and links, pictures, long text, fingerprints.
-    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink,
+    stdFile = esBaseTypeLink, bsLink = esBaseTypeLink, att = esBaseTypeLink, eLink = esBaseTypeLink, FILE_NAME = esBaseTypeLink,
     image = esBaseTypePic, stdPic = esBaseTypePic, cePic = esBaseTypePic, cePic2 = esBaseTypePic,
     ImageField = esBaseTypePic, ePic = esBaseTypePic, eImage = esBaseTypePic, cesPicture = esBaseTypePic,
     PicO = esBaseTypePic, Photo = esBaseTypePic, memo = esBaseTypeNText, CLOB = esBaseTypeNText,
+    GH = esBaseTypePic, // the case book's merge and unmerge of a field (the operator's isPicFld)
     TChar = esBaseTypeString, TVarcharArr = esBaseTypeString, ftDatetime = esBaseTypeDate, Int32Fld = esBaseTypeNum, Int16Fld = esBaseTypeNum,
     Num = esBaseTypeNum, eFingerprint = esBaseTypeFpTmp, FingerPrint = esBaseTypeFpTmp,
     String = esBaseTypeString, BPic = esBaseTypePic, BFile = esBaseTypeLink, ftLink = esBaseTypeLink, Doc = esBaseTypeLink, // ObmeNix's spellings
@@ -438,6 +439,8 @@ public enum CESEnum_ExportFileType : int {
     Word = WordOrExcelOnly,
     // the template properties (frmDgn_TmpProp)
     ExportExcel = WordOrExcelOnly, ExportPDF = PdfOnly, ExportPDFAndExcel = All,
+    // the facade's case export: a PDF beside the book (XPdf) or the PDF alone (Otif deletes the book's copy)
+    XPdf = All, Otif = PdfOnly,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
@@ -655,7 +658,7 @@ public enum CESEnum_KeyName : int {
     ById = esById, CESKN_Id = esById, ByPrimaryKey = esById, No = esByNo,
     ecKN_Id = esById, // ObmeNix's spelling
     // VeltaVia's facade
-    eId = esById,
+    eId = esById, KeyNo_rt = esById, // the new-case right by the template's id (rtId)
 }
 public enum CESEnum_LineCap : int {
     None = 0,
