@@ -1086,7 +1086,7 @@ L1:
 		If aVals Is Nothing Then Exit Sub
 		lSize = aVals.Length
 		If lSize > 1 Then
-			If Not g_oEMnew.ImportData15(tabs, aKeys.ToArray, CType(aVals, Object), rtId) Then
+			If Not g_oEMnew.ImportData15(tabs, aKeys.ToArray, CType(aVals, Object), rtId, Nothing) Then
 				m_sErrText = m_sErrText & ErrorControl.GetErrMsg(ResourceControl.LoadResString(37561, ""), rtName) & ResourceControl.LoadResString(28732, "") & g_oEMnew.ErrDescription & ")" & vbCr
 			End If
 		End If
