@@ -337,3 +337,15 @@ Friend Enum CESShapeType
     CESOLEControlObject = 12
     CESPicture = 13
 End Enum
+
+''' <summary>The host that AppInstance.Host names, as the add-in's copy of the case book compares it (026's
+''' AttachmentManager: AddLink_byFld links cell by cell in host 3; a picture field takes no outside standard in host 2).</summary>
+Friend Enum Enum_product
+    esCapture = 3
+End Enum
+
+Namespace Global.ESCore
+    Friend Enum CESEnum_AppName
+        WebClient = 2
+    End Enum
+End Namespace

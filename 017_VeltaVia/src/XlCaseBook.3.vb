@@ -293,7 +293,7 @@ Partial Friend Class XlCaseBook
                     ShowSysVarDataOnOpenCase_()
                 End If
             End If
-            SimpleQry.DumpSqlite(SqlSvr.DicItem)
+            SimpleQry.DumpSqlite("Open后show_pic前")
             If m_bHasPicFld Then Show_Pic_(True, removePic, True)
             ' Files are deleted only after Show_Pic_ has run with removePic; a failed delete
             ' goes to Catch and skips every remaining step.
