@@ -316,6 +316,10 @@ Friend Module CaseBookConst
     Friend Const cProcExecTimeQry As String = "ExecTimeQry"
     ''' <summary>The folder separator of a file's path; the case book names a linked file by what follows the last one.</summary>
     Friend Const cResFileDeli As String = "\"
+    ''' <summary>A table and a field of the case's templates by id: "T" and "F" before the id, the keys the core's
+    ''' ESRtTables.Item and ESRtFields.Item take.</summary>
+    Friend Const g_c_ForTblNamePre As String = "T"
+    Friend Const g_c_ForFldNamePre As String = "F"
 End Module
 
 ''' <summary>The rules the facade lists for running by hand: query rules run manually and update rules run manually (the
