@@ -604,3 +604,8 @@ Friend NotInheritable Class ResKey_Rule_Edit
     Public Const SDC_L000026 As String = "SDC_L000026"
     Public Const SDC_L000027 As String = "SDC_L000027"
 End Class
+
+''' <summary>Ids into VeltaVia's string table (ErrorCode: the facade's no-right-to-create message).</summary>
+Public NotInheritable Class ErrorCode
+    Public Const CES_User_NoPermission As String = "ErrorCode.CES_User_NoPermission"
+End Class
