@@ -316,6 +316,10 @@ Friend Module CaseBookConst
     Friend Const cProcExecTimeQry As String = "ExecTimeQry"
     ''' <summary>The folder separator of a file's path; the case book names a linked file by what follows the last one.</summary>
     Friend Const cResFileDeli As String = "\"
+    ''' <summary>A table and a field of the case's templates by id: "T" and "F" before the id, the keys the core's
+    ''' ESRtTables.Item and ESRtFields.Item take.</summary>
+    Friend Const g_c_ForTblNamePre As String = "T"
+    Friend Const g_c_ForFldNamePre As String = "F"
 End Module
 
 ''' <summary>The rules the facade lists for running by hand: query rules run manually and update rules run manually (the
@@ -337,3 +341,15 @@ Friend Enum CESShapeType
     CESOLEControlObject = 12
     CESPicture = 13
 End Enum
+
+''' <summary>The host that AppInstance.Host names, as the add-in's copy of the case book compares it (026's
+''' AttachmentManager: AddLink_byFld links cell by cell in host 3; a picture field takes no outside standard in host 2).</summary>
+Friend Enum Enum_product
+    esCapture = 3
+End Enum
+
+Namespace Global.ESCore
+    Friend Enum CESEnum_AppName
+        WebClient = 2
+    End Enum
+End Namespace
