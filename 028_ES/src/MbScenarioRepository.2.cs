@@ -268,6 +268,13 @@ public class MbScenarioRepository : BOSet
                 }
             }
 
+            // The mobile layout designer (ObmeNix's ESFormDesigner) saves a scenario with its pages, each with its
+            // ranges and charts, after deleting the old pages.
+            if (x.PageList != null && !this._SavePages(x))
+            {
+                return false;
+            }
+
             return this.CommitTrans(ref bTrans);
         }
         catch (Exception ex)
@@ -279,6 +286,40 @@ public class MbScenarioRepository : BOSet
         {
             this.EndTrans(bTrans);
         }
+    }
+
+    private bool _SavePages(MbScenario x)
+    {
+        MbChartRepository chartRepository = new MbChartRepository(this.m_oConnState);
+        foreach (MbPage p in x.PageList)
+        {
+            p.ScenarioId = x.ScenarioId;
+            if (!this._pageRepository.Save(p))
+            {
+                this.SetErr(this._pageRepository.ErrInfo);
+                return false;
+            }
+            foreach (MbRange r in p.Ranges)
+            {
+                r.ScenarioId = x.ScenarioId;
+                r.PageId = p.PageId;
+                if (!this._rangeRepository.Save(r))
+                {
+                    this.SetErr(this._rangeRepository.ErrInfo);
+                    return false;
+                }
+            }
+            foreach (MbChart c in p.Charts)
+            {
+                c.PageId = p.PageId;
+                if (!chartRepository.Save(c))
+                {
+                    this.SetErr(chartRepository.ErrInfo);
+                    return false;
+                }
+            }
+        }
+        return true;
     }
     #endregion
 

@@ -14,6 +14,18 @@ namespace eibMRcQ0Ks0IoRspGg
     }
 }
 
+// ESListDesigner's messages come from a resource string table (ObmeNix.Library) that is not in the repository.
+namespace ObmeNix.Library
+{
+    internal static class CommonLib
+    {
+        internal static string GetResourceString(int id)
+        {
+            throw new NotSupportedException("resource string " + id + " (ObmeNix.Library.CommonLib.GetResourceString): its table is not in the repository");
+        }
+    }
+}
+
 namespace KeyTable
 {
     internal static class ResourceKeys

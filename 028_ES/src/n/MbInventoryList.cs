@@ -24,6 +24,16 @@ namespace n
         public List<MbInventoryItemAdv> ItemAdvs = new List<MbInventoryItemAdv>();
         public Enum_MbInventoryMultiFldArrange MultiFldArrange{ get; set; }
         public bool ContainTitle{ get; set; }
+
+        /// <summary>A range item's std list as the mobile layout designer posts it (ESFormDesigner's MbList): its id and its fields.</summary>
+        public static implicit operator MbInventoryList(MbList list)
+        {
+            if (list == null) return null;
+            MbInventoryList x = new MbInventoryList { ListId = list.ListId };
+            foreach (MbListItem i in list.Items)
+                x.Items.Add(new MbInventoryItem { ItemId = i.ListItemId, ListId = i.ListId, FldId = i.FldId, TabId = i.TabId, SysVar = i.SysVar });
+            return x;
+        }
         
         /// <summary>
         /// This copies ListId into ListId_0 and marks the object as existing in the database. It

@@ -178,7 +178,7 @@ namespace ObmeNix.Models
                 // page list is rebuilt from the posted JSON and saved in their place.
                 if (this.m_iScenarioId != 0)
                 {
-                    m_oScenarioRep.DeletePages(this.m_oScenario.PageList);
+                    m_oScenarioRep.DeletePages(this.m_oScenario.ScenarioId);
                 }
                 else
                 {
@@ -464,7 +464,7 @@ namespace ObmeNix.Models
             }
             // The target's old pages are deleted first, because its page list is replaced
             // wholesale.
-            rep.DeletePages(toScenario.PageList);
+            rep.DeletePages(toScenario.ScenarioId);
             
             // The ids are zeroed on this designer's own scenario object, in place, so that the
             // save below writes new rows instead of pointing at the source's records. This loaded
@@ -509,9 +509,9 @@ namespace ObmeNix.Models
                         if (i.StdList != null)
                         {
                             i.StdList.ListId = 0;
-                            foreach (MbListItem li in i.StdList.Items)
+                            foreach (MbInventoryItem li in i.StdList.Items)
                             {
-                                li.ListItemId = 0;
+                                li.ItemId = 0;
                             }
                         }
                     }

@@ -296,6 +296,8 @@ namespace ESBasic.RuleConfigExp
         Case = FillRc, Task = WorkFlow, Query = Default, MbQry = Default,
         // The mobile layout designer's spellings (ObmeNix's FormLayoutController, ESFormDesigner, ESListDesigner).
         cstInput = FillRc, cstWfTask = WorkFlow,
+        // The layout designer's mark of a scenario copied in memory (ESFormDesigner.CopyFromDesigner); it is not saved.
+        Copy = None + 1,
     }
 
     /// <summary>
