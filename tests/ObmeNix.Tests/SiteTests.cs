@@ -214,6 +214,31 @@ namespace ObmeNix.Tests
             Assert.True(page.StartsWith("200") && page.Contains(" Orders "), page);
         }
 
+        /// <summary>A layout of one page with one range of one field, as the designer posts it.</summary>
+        static string Layout(string pageTitle, string rangeTitle)
+        {
+            return JsonConvert.SerializeObject(new { p1 = new { pageTitle = pageTitle, pageOrder = 1, charts = new { },
+                ranges = new { r1 = new { showTitle = 1, title = rangeTitle, tabId = 0, showType = 1, order = 1, autoExpend = 0,
+                    items = new { i1 = new { fldId = "fld_57", title = "Amount", fldOrder = 1, expand = 0, phone = 0 } } } } } });
+        }
+
+        [Fact]
+        public void FormLayout_SavedThroughTheDesignerReadsBack_AndASecondSaveReplacesItsPages()
+        {
+            var u = site.NewUserInRole("pw-7", "Administrators");
+            cTmp t = App(u, true);
+            string func = "funcId=" + (80000 + t.ObjId) + "&linkId=" + t.RtId + "&linkType=0&scenarioType=1&tId=0";
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            foreach (string title in new[] { "First page", "Second page" })
+            {
+                string saved = site.Pages.Post("FormLayout/SaveFormDesigner", func + "&scenarioShowType=0&sJson=" + Uri.EscapeDataString(Layout(title, title + " range")));
+                Assert.True(saved.Contains("\"errCode\":0"), saved);
+            }
+            string page = site.Pages.Get("FormLayout/FormDesign?mpId=0&" + func);
+            Assert.True(page.StartsWith("200") && page.Contains("Second page range") && page.Contains("Amount"), page);
+            Assert.DoesNotContain("First page", page);
+        }
+
         [Fact]
         public void EachPageWithoutPostedData_RendersBehindTheLogin()
         {
