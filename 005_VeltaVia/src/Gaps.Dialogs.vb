@@ -11,11 +11,11 @@ Friend Module DialogConst
     Friend Const gc_sLanguageEmpty As String = "gc_sLanguageEmpty"
     Friend Const gc_sLanguageBadName As String = "gc_sLanguageBadName"
     Friend Const FILE_DGNSYSVAR As String = "FILE_DGNSYSVAR"
-    ''' <summary>ErrorControl.ErrMsg under the bare name the dialogs call (the core's xlFunc.errMsg is imported too).</summary>
     ''' <summary>The template opener's tree (frmDgn_TmpOpen): the mark that ends the ids in goUser.RecentDgnTmps ('ids|names',
     ''' as the core's ESUser.AddRecentTmp writes it), also the key of the node of templates with no class; the recent node's key.</summary>
     Friend Const ActViewClsNoSubClass As String = "|"
     Friend Const ActViewClsRecent As String = "ActViewClsRecent"
+    ''' <summary>ErrorControl.ErrMsg under the bare name the dialogs call (the core's xlFunc.errMsg is imported too).</summary>
     Friend Function ErrMsg(number As Integer, ParamArray params() As Object) As String
         Return ErrorControl.ErrMsg(number, params)
     End Function

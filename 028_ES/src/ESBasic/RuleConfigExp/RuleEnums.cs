@@ -403,7 +403,7 @@ namespace ESBasic.RuleConfigExp
         RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
         // the template properties' lock expression (frmDgn_TmpProp)
         esOnlyUse4Esp = esLockExp,
-}
+    }
 
     public enum Enum_esRuleOp
     {
