@@ -21,4 +21,20 @@ Public Class PagesTests
         Next
         Assert.True(failed.Count = 0, String.Join(vbLf & vbLf, failed))
     End Sub
+
+    ''' <summary>The main page's menu: its head (head.aspx) shows the banners granted to the user, each opening its menu tree
+    ''' (left_begin1.aspx), which begins with the user's work items to do, done and being done.</summary>
+    <Fact>
+    Public Sub TheMainPagesMenuShowsTheGrantedBannersAndTheWorkItems()
+        m_site.AppSql("delete from ES_Acl where ObjId in (91, 92); delete from ES_Banner where BannerId in (91, 92); delete from ES_BO where ObjId in (91, 92)")
+        m_site.AppSql("insert into ES_BO (ObjId, ObjName, ObjType) values (91, 'Sales', 4), (92, 'Audit', 4)")
+        m_site.AppSql("insert into ES_Banner (BannerId, BannerName, BuiltIn, BuiltInId, OrdNo, ShowLeftTree) values (91, 'Sales', 0, 0, 1, 1), (92, 'Audit', 0, 0, 2, 1)")
+        m_site.AppSql("insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R) values (9191, 91, 1, 0, 1)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim head As String = m_site.Pages.Open("ESWeb10/ESWeb10/head.aspx")
+        Assert.Matches("href=""left_begin1.aspx\?bannerId=91""[^<]*<img[^>]*/>Sales", head)
+        Assert.DoesNotContain("Audit", head)
+        Dim menu As String = m_site.Pages.Open("ESWeb10/ESWeb10/left_begin1.aspx?bannerId=91")
+        Assert.Matches("href=""../main/todolist.aspx""[^>]*>待办工作</a>[\s\S]*href=""../Appfunc/havedone.aspx""[^>]*>已办工作</a>[\s\S]*href=""../Appfunc/doing.aspx""[^>]*>在办工作</a>", menu)
+    End Sub
 End Class
