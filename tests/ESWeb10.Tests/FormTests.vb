@@ -22,4 +22,16 @@ Public Class FormTests
         Assert.Contains("ES.ActiveBook.pageLoadError = true", page)
         Assert.Contains("showError.aspx?errMessage=Error in cESM.CaseNew: Field 'rtid' not defined in table ''", System.Web.HttpUtility.UrlDecode(page))
     End Sub
+
+    ''' <summary>Importing a workbook into a form begins with its upload (UpLoadImportExcel.aspx), which keeps an Excel file
+    ''' for the import and refuses a binary workbook (.xlsb) or a file that is no workbook, with the reason (its answer
+    ''' is escaped JSON, as JsonTools.toJson gives it by default).</summary>
+    <Fact>
+    Public Sub AWorkbookIsUploadedForImportAndOtherFilesRefused()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Assert.Matches("""isOk"":true.*""fileName"":""Orders.xlsx""", m_site.Pages.Upload("ESWeb10/ESWeb10/UpLoadImportExcel.aspx", "Orders.xlsx", "PK").Replace("\""", """"))
+        Assert.Single(IO.Directory.GetFiles(m_site.Root, "Orders.xlsx", IO.SearchOption.AllDirectories))
+        Assert.Matches("""isOk"":false.*""errMsg"":""不支持 .xlsb 文件""", m_site.Pages.Upload("ESWeb10/ESWeb10/UpLoadImportExcel.aspx", "Orders.xlsb", "PK").Replace("\""", """"))
+        Assert.Matches("""isOk"":false.*""errMsg"":""只能上传 Excel 文件", m_site.Pages.Upload("ESWeb10/ESWeb10/UpLoadImportExcel.aspx", "Orders.txt", "Item").Replace("\""", """"))
+    End Sub
 End Class

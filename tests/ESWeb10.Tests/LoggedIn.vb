@@ -79,6 +79,15 @@ Public Class PageHost
         Return status & vbLf & Encoding.UTF8.GetString(body)
     End Function
 
+    ''' <summary>Posts a file (fileName with text content) as a browser's upload form does (multipart); returns as Open.</summary>
+    Public Function Upload(url As String, fileName As String, content As String) As String
+        Dim body As Byte() = Nothing
+        Dim form As String = "--b0" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""" & fileName & """" & vbCrLf &
+            "Content-Type: application/octet-stream" & vbCrLf & vbCrLf & content & vbCrLf & "--b0--" & vbCrLf
+        Dim status As String = Send(url, form, False, body, "multipart/form-data; boundary=b0")
+        Return status & vbLf & Encoding.UTF8.GetString(body)
+    End Function
+
     ''' <summary>The file that a page hands out (an export), as the browser saves it.</summary>
     Public Function Download(url As String) As Byte()
         Dim body As Byte() = Nothing
@@ -86,9 +95,9 @@ Public Class PageHost
         Return body
     End Function
 
-    Private Function Send(url As String, form As String, xhr As Boolean, ByRef body As Byte()) As String
+    Private Function Send(url As String, form As String, xhr As Boolean, ByRef body As Byte(), Optional contentType As String = "application/x-www-form-urlencoded") As String
         Dim parts() As String = url.Split({"?"c}, 2)
-        Dim wr As New Request(parts(0), If(parts.Length > 1, parts(1), ""), form, xhr)
+        Dim wr As New Request(parts(0), If(parts.Length > 1, parts(1), ""), form, xhr, contentType)
         Dim ctx As HttpContext = Context(wr)
         Try
             Dim page As IHttpHandler = UI.PageParser.GetCompiledPageInstance("~/" & parts(0), HttpRuntime.AppDomainAppPath & parts(0), ctx)
@@ -122,14 +131,16 @@ Public Class PageHost
         Inherits SimpleWorkerRequest
         Private ReadOnly m_form As Byte()
         Private ReadOnly m_xhr As Boolean
+        Private ReadOnly m_contentType As String
         Private ReadOnly m_page As String, m_query As String
 
         ''' <summary>What the page sent, text and files alike.</summary>
         Public ReadOnly Body As New MemoryStream()
 
-        Public Sub New(page As String, query As String, form As String, xhr As Boolean)
+        Public Sub New(page As String, query As String, form As String, xhr As Boolean, Optional contentType As String = "application/x-www-form-urlencoded")
             MyBase.New(page, query, TextWriter.Null)
             If form IsNot Nothing Then m_form = Encoding.UTF8.GetBytes(form)
+            m_contentType = contentType
             m_xhr = xhr
             m_page = page
             m_query = query
@@ -187,7 +198,7 @@ Public Class PageHost
         End Function
 
         Public Overrides Function GetKnownRequestHeader(index As Integer) As String
-            If m_form IsNot Nothing AndAlso index = HeaderContentType Then Return "application/x-www-form-urlencoded"
+            If m_form IsNot Nothing AndAlso index = HeaderContentType Then Return m_contentType
             If m_form IsNot Nothing AndAlso index = HeaderContentLength Then Return m_form.Length.ToString()
             If index = HeaderUserAgent Then Return "Mozilla/5.0 (X11; Linux x86_64) Firefox/128.0"
             Return MyBase.GetKnownRequestHeader(index)
