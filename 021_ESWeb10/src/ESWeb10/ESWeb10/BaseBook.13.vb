@@ -18,14 +18,6 @@ Imports ESOakLibProj.CoESOakLib
 Imports ESCalCln10
 Namespace ESWeb10.ESWeb10
     Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.11.vb and BaseBook.12.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' GetNeedCalOnRCNode (BaseBook.11.vb), addCells = GetNeedCalParamOnRng (BaseBook.11.vb)
-' AddAllNeedCalFmlCellsAfterInvokeSelectTable = GetNeedCalOnRng (BaseBook.11.vb)
-' CalFormulas (BaseBook.11.vb), CalFormulasOnAutoIdsBeforeSave (BaseBook.11.vb)
-' ApplyRulesOnAutoIdsBeforeSave (BaseBook.11.vb), LoadTables = GetTables (BaseBook.11.vb)
-' LoadRuleQrys = GetESRules_ (BaseBook.11.vb)
-' LoadTriggerRules = Rule_setFldPropTriggerRule (BaseBook.12.vb)
 
         Private VdVSf7VBOK As cRuleQrys
         Private EJaSNdGJVJ As cRuleInsDetails
@@ -489,6 +481,5 @@ Namespace ESWeb10.ESWeb10
 #End Region
 
 
-#End If
     End Class
 End Namespace

@@ -7,11 +7,6 @@ Imports CLDBCommon
 
 Namespace ESWeb10.ESWeb10
     Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.12.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' LoadTabFpMatchEn = SetFldPropTriggerEncode, GetFldLink = case_FillPropFromLocal_
-' LoadTabFldSpec = initTables_1Tab_, f_fldIsNotNull = fldIsNotNull_, xl_2_localDb
-' Update1LnrTableForValScp = xl_2_localDb_1
 
 #Region "成员属性定义"
         Private m_oBkProp As BookProp
@@ -446,7 +441,6 @@ Label_Err:
             Update1LnrTableForValScp = True
         End Function
 
-#End If
     End Class
 
 End Namespace

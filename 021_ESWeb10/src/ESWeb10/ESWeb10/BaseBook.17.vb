@@ -17,11 +17,6 @@ Imports ESEnum
 
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.14.vb and BaseBook.15.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' CheckTabCatRow = ValidNotNull_DetailTable_ (BaseBook.14.vb), GetDataType = dbType_ (BaseBook.14.vb)
-' ClearFlds = Rule_clearFlds (BaseBook.14.vb), DeleteFldRows = Rule_clearDD (BaseBook.14.vb)
-' BindRptDta = SplitBarcodeText (BaseBook.15.vb)
 
 	'存放最后一次报错信息:
 	Private m_oLastErr As ErrInfo
@@ -397,6 +392,5 @@ Partial Public Class BaseBook
 		End If
 		Return True
 	End Function
-#End If
 End Class
 End Namespace

@@ -8,13 +8,6 @@ Namespace ESWeb10.ESWeb10
 
 
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.15.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' ApplyFieldBinds = SetIdCardInfo, FillTableFromDb = showData_1_
-' TriggerAutoIdAt = MakeAutoIdByPosition, CreateTriggeredAutoIds = MakeAutoIdOnFldChged
-' TriggerEncodeAt = MakeAutoIdByPosition, CreateTriggeredBarcodes = EncodeOnFldChged
-' AppendBarcodeSize = GetFldSize, LoadWorkFlowInfo = Case_FillPropFromLocal1_, SetErr = assignErr
-' CreateRcFile
 
     ''' <summary>
     ''' Writes the bound values of one field into their target tables, refreshes those tables,
@@ -453,7 +446,6 @@ Partial Public Class BaseBook
         End If
         Return rcFileName
     End Function
-#End If
 End Class
 
 

@@ -5,10 +5,6 @@ Imports CLDBCommon
 Imports ESEnum.InfoTypeEnum
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.2.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' initSheetCells = Clear, resetHiddenRowsCols = GetRowsColsInfo, isNeedFillAll = calAllFormulas_
-' showOnOpenCase = showDataOnFlds, showDataOnOpenCase_, showTrnDtl = showData_n_
 #Region "私有成員變數"
     Private moBookProp As BookProp
     Private moConnInfo As connInfo
@@ -540,6 +536,5 @@ Partial Public Class BaseBook
     End Sub
 #End Region
 
-#End If
 End Class
 End Namespace

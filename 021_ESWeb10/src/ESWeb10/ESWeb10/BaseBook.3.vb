@@ -8,11 +8,6 @@ Imports ESMbCore10.ESMbCore10
 
 Namespace ESWeb10.ESWeb10
     Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.3.vb and BaseBook.4.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' EnumRowAndColFormat = GetRowsHeightInfo, EnumColFormat = GetColsWidthInfo
-' SaveReferOut = ProcCellInCs_, MergeCellFormats = setMergeCell (BaseBook.4.vb)
-' SaveInputOut = ProcCellInTab_ (BaseBook.4.vb)
 
 #Region " Private members "
         ''' <summary>
@@ -335,6 +330,5 @@ Namespace ESWeb10.ESWeb10
 
 #End Region
 
-#End If
     End Class
 End Namespace

@@ -11,11 +11,6 @@ Imports CLDBCommon
 
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.4.vb and BaseBook.5.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' SetCellCurValue = ProcOneCell_SetV_, ApplyChangedProps = ProcCellDataValidation
-' ExpandTableByList = Rule_insBatch, ExtendRngByStyle = expandRng, expandForm
-' SetMergeFields = UnmergeOrMergeFlds
 
     Private Y2SSopIHnn As CLDBCommon.IDBAccessor
     Private eZcSRqCkxX As Boolean
@@ -421,6 +416,5 @@ Partial Public Class BaseBook
         Return bFound
     End Function
 
-#End If
 End Class
 End Namespace

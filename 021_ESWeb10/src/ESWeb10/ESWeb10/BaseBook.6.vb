@@ -2,11 +2,6 @@ Imports CLDBCommon
 
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.5.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' expandExpandedDocFldTabs = AdjustXlDtRngFromXml (BaseBook.5.vb)
-' expandFormDetails = InsRCOnOpenCase_ (BaseBook.5.vb)
-' appendRedefRecs = expandArrV0_C (BaseBook.5.vb), dorForExbyd = expandArrV0_setMergeR (BaseBook.5.vb)
 
 
 #Region "Private Member Variables"
@@ -354,6 +349,5 @@ Partial Public Class BaseBook
 	End Function
 #End Region
 
-#End If
 End Class
 End Namespace

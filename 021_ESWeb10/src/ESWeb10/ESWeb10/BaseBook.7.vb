@@ -9,8 +9,6 @@ Imports System.Web
 
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.6.vb holds this member, fuller (its names and strings in plain),
-' under its own name: InsertElementByFlow = delRc_procTp (its msATLevel … the attribute names that delRc_procTp writes in plain)
     Private Sub InsertElementByFlow(ByVal sFlowScope As String, ByRef oActionElement As System.Xml.XmlElement, ByVal lAddBeforeID As Integer, ByVal lAddSize As Integer, Optional ByRef sNewID As String = "")
         '全流程的对象添加总入口，类似InsertElementByScope。
 
@@ -305,6 +303,5 @@ Partial Public Class BaseBook
 
     End Sub
 
-#End If
 End Class
 End Namespace

@@ -6,9 +6,6 @@ Imports ES2Core.GlobalWeb1
 
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.7.vb holds these members, fuller (its names and strings in plain),
-' under its own names: RemoveNestedMarkedNodes = delRc_delFcsOnDelRange, AdjustSubCtrlColumns = delRc_print,
-' ApplyIndexesToFields = clearRow
     ''' <summary>
     ''' Removes, one at a time, each marked nodeName element that has a marked child, until none is
     ''' left.
@@ -95,6 +92,5 @@ Partial Public Class BaseBook
         End With
     End Sub
 
-#End If
 End Class
 End Namespace

@@ -7,11 +7,6 @@ Imports ESEnumGlobal
 
 Namespace ESWeb10.ESWeb10
  Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' New, Expended, New, RuleInsDetails, errNumber, ErrDescription, BookProp, NeedCalFormulas, ArrV
-' SheetInfo, Tables, EsTables, CacheCellsChanged, ArrVResult, InitPushResult = SetPushResult
-' GetFldWithPosition, loadXml, toSession, FromSession = fmSession, MakeArrv_PreRender, MakeArrV
     Public moDebug As New ESDebug
     Public moFormat As ESFormat
 
@@ -526,6 +521,5 @@ Namespace ESWeb10.ESWeb10
     Private Const c_iSelInit0 As Integer = 0
 #End Region
 
-#End If
 End Class
 End Namespace

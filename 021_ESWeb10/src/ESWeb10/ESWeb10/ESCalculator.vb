@@ -12,11 +12,6 @@ Namespace ESWeb10.ESWeb10
     ''' 1-based and arrayV indexes are 0-based.
     ''' </summary>
     Public Class ESCalculator
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/ESCalculator.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' New, doCalculate, getFmtConditionByParam, getNeedCalCellsByFlds, getNeedCalCellsByArrParam
-' getNeedCalCellsByParam, cellHasFormula, getResultRng, getParamsRng, getFormulaDeep, isString
-' calFormatConditions, getDataValidationByParam, appDataValidation, calDataValidation
         Private fmt As ESFormat
         Private ifFmt As ESFormat
         Private arrayV As ArrayList
@@ -1198,7 +1193,6 @@ Namespace ESWeb10.ESWeb10
             Return paramNode
         End Function
 
-#End If
         Private Class NumberCheck
             ''' <summary>
             ''' Accepts an optional sign, digits, an optional point and only zeros after it. "12",

@@ -13,14 +13,6 @@ Imports ESRelativeDB10
 
 Namespace ESWeb10.ESWeb10
 Public Class Rules
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/Rules.svr.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' New, New, errDescription, ClearErr = ResetErr_, Set_Err = pushErr_, SetBaseBook, Rule_Apply
-' Rule_Apply_ = Apply, ExecURule, UpdateSheetTable = Rule_doAfterQry_, DealTab = Rule_fillNoMatch_
-' DealTabByMatch = Rule_FillMatch_, AppendTriggerRules = Rule_TriggerRule
-' setWorkingExAll = Rule_rngInDestTab_, setWorkingCell = xlBook_CheckCellInFld
-' FindField = CheckCellInFld, SetRngByAddress = Rule_GetRepVar, GetOpenDoRule_, GetQryRules
-' GetQryRules, GetRules, getTreeParams, InsertEmptyCells = expandArrV0
     Public errNumber As Integer
     Public errDesc As String
     '-------------------------------------------------------------------------------------
@@ -1117,6 +1109,5 @@ NextRule:
         End If
     End Sub
 
-#End If
 End Class
 End Namespace

@@ -4,13 +4,8 @@ Imports ES.ESCore10
 Imports System.Xml
 Imports CLDBCommon
 
-Namespace ESWeb10.ESWeb10
+Namespace GardaLia.GardaLia
 Partial Public Class BaseBook
-#If False Then ' one copy is built: 011's ESWeb10/ESWeb10/BaseBook.3.vb holds these members, fuller (its names and strings in plain),
-' under its own names where they differ, e.g.:
-' fillTable = showData_match, fillAddTable = showData_Reorder, delTabInsRow = dd_bindToFld_
-' updateCState = Rule_delMarkedInLocalDB, GetRngByStyle = GetXlRngOnFld_
-' setSheetCellProps = setRowsHeight
     Private wb As BookProp
 
     ''' <summary>
@@ -459,7 +454,6 @@ Partial Public Class BaseBook
         Next
     End Sub
 
-#End If
 End Class
 
 End Namespace
