@@ -33,6 +33,9 @@ namespace MiviBex.Model
 		public string GrpExpr{get;set;}
 		public int UseIsNull{get;set;}
 		public int ClassId{get;set;}
+		// The standard as the standards' mapping (ES_DataFieldBLL.Get_BIStdFld) reads it.
+		public string Std_ID{get;set;}
+		public string Std_Val{get;set;}
     
 	}
 }

@@ -28,6 +28,14 @@ namespace MiviBex.Model
 		public int TreeFldId{get;set;}
 		public int DispTotal{get;set;}
 		public int DtId{get;set;}
+		// The field and its standard as the standards' mapping (ES_DataFieldBLL.Get_BIStdFld) reads them, with the mapping it gives.
+		public int Std_Fld_ID{get;set;}
+		public string Std_ID{get;set;}
+		public string Fld_Code{get;set;}
+		public string Std_Val{get;set;}
+		public string Std_Map_Name{get;set;}
+		public string Std_Map_ID{get;set;}
+		public string Std_Map_Val{get;set;}
     
 	}
 }

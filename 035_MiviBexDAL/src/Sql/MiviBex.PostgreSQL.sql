@@ -235,6 +235,11 @@ alter table ES_FillStd add column if not exists Mia int default 0;
 alter table ES_Role add column if not exists CreInTm timestamp generated always as (CreTime) stored,
     add column if not exists UpdInTm timestamp generated always as (UpdTime) stored;
 exception when undefined_table then null; end $$;
+-- The fields derived from others: a standard's mapping of a field (ES_DataFieldBLL.Get_BIStdFld) is kept here.
+create table if not exists ES_BITableReField (
+    Field_ID int, Dsc_En varchar(200), Dsc_Cn varchar(200), DTName varchar(200), TbID_Origin int, Fld_Code_Origin varchar(100),
+    Fld_Code_Derived varchar(100), Fld_Derived_Mode int, Fld_Expression varchar(1000), Tb_State int
+);
 -- Whether a user is shown the guide of the site and of the designer (ES_BIGuideBLL).
 create table if not exists ES_BIGuide (
     UserId int primary key,
