@@ -2,6 +2,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
+using System.Text.RegularExpressions;
 using Dapper;
 using MiviBex.Common;
 
@@ -28,7 +29,14 @@ namespace MiviBex.BLL
         {
             var ds = new DataSet();
             var table = DBWrapper.ExecuteReader(sql, ES_ApplicationBLL.GetDBName(), "Table");
-            if (table != null) ds.Tables.Add(table);
+            if (table == null) return ds;
+            // The database may hand the names back in another case: each column takes its name as the SQL text spells it.
+            foreach (DataColumn dc in table.Columns)
+            {
+                var alias = Regex.Match(sql, @"\bas\s+(" + Regex.Escape(dc.ColumnName) + @")\b", RegexOptions.IgnoreCase);
+                if (alias.Success) dc.ColumnName = alias.Groups[1].Value;
+            }
+            ds.Tables.Add(table);
             return ds;
         }
 
