@@ -167,3 +167,12 @@ namespace EsCln2.Client.录入框架
         internal static string Str_Attri_FormId { get { return Absent("Str_Attri_FormId"); } }
     }
 }
+
+// EsConnHelper's resource names (ResID) are another version's table, not in the repository: a member fails when read.
+namespace ObmeNix.Resource
+{
+    internal static class ResID
+    {
+        internal static string TipException_NotSupportedFunc { get { throw new System.NotSupportedException("constant TipException_NotSupportedFunc (ObmeNix.Resource.ResID): its table is not in the repository"); } }
+    }
+}

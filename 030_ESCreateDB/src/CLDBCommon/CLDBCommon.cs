@@ -33,6 +33,7 @@ namespace CLDBCommon
         netBI = MiviBex, // MiviBex.Web's spelling
 
         ObmeNix = Web, // the mobile web site
+        ESWEB_GUOMI = Web, // the web client in its national-crypto variant (ObmeNix's EsConnHelper)
         AA = Service, // ESSvr3's spelling (the ES server's scheduler)
     }
 

@@ -39,8 +39,8 @@ namespace ObmeNix.Models
             try
             {
                 ESUserConnRepo userCon = new ESUserConnRepo();
-                CDSign.CESTypeConnApplyInfo connApplyInfo = new CDSign.CESTypeConnApplyInfo();
-                connApplyInfo.AppNo = CDSign.CESEnum_AppNo.ESWEB_GUOMI;          // 产品编码,这个必须设置，需要登陆审批
+                CESTypeConnApplyInfo connApplyInfo = new CESTypeConnApplyInfo();
+                connApplyInfo.AppNo = CESEnum_AppNo.ESWEB_GUOMI;          // 产品编码,这个必须设置，需要登陆审批
                 connApplyInfo.changePwd = false;            // 修改密码
                 connApplyInfo.db = db;           // 账套号：必须指定
                 connApplyInfo.errTimes = 0;                 // 密码错误次数
@@ -60,10 +60,9 @@ namespace ObmeNix.Models
                 connApplyInfo.uidMatchedByFp = 0;           // 指纹匹配到的用户编号
                 connApplyInfo.userVerifyLevel = verifyLevel;     // 验证级别
                 connApplyInfo.verCode = verCode;               // 验证码
-                connApplyInfo.wxAgentId = wxagentId;           // 微信应用编号,regagentid
-                CDSign.CESTypeConnRet connRet = new CDSign.CESTypeConnRet();
-                CDSign.CESTypeConnState connState = new CDSign.CESTypeConnState();
-                Boolean bSts = userCon.GetInitConn(connApplyInfo, out connRet, out connState);
+                CESTypeConnRet connRet = new CESTypeConnRet();
+                CESTypeConnState connState = new CESTypeConnState();
+                Boolean bSts = userCon.GetInitConn(connApplyInfo, ref connRet, ref connState);
                 if (!bSts)
                 {
                     m_err.SetError((int)userCon.ErrNumber, userCon.ErrDescription,"");
@@ -72,7 +71,7 @@ namespace ObmeNix.Models
 
                 connState.isWeb = true;
                     
-                LoginInfo.getLoginOtherInfo(ref connState, connState.clientInfo.version, out LoginInfo.feature);
+                LoginInfo.getLoginOtherInfo(ref connState, connState.clientInfo.version, ref LoginInfo.feature);
                 // Server versions with a feature level below 4 are rejected, and the session is
                 // logged out first.
                 if (LoginInfo.feature < 4)
@@ -86,9 +85,9 @@ namespace ObmeNix.Models
                 String sesId = "";
                 // Any connection already held by this web session is terminated before the new one
                 // is stored. A failure there is only logged and does not stop the login.
-                if (httpContext.Session[Constants.SESSION_ESCONN_KEY] != null)
+                if (httpContext.Session["sp"] != null)
                 {
-                    sesId = httpContext.Session[Constants.SESSION_ESCONN_KEY].ToString();
+                    sesId = httpContext.Session["sp"].ToString();
                     //释放原来的会话
                     ESSessionRepo rpSession = new ESSessionRepo();
                     rpSession.Connect( connState );
@@ -99,14 +98,14 @@ namespace ObmeNix.Models
                     }
                 }
                 //写进session
-                httpContext.Session[Constants.SESSION_ESCONN_KEY] = connState.loginInfo.sesId;
+                httpContext.Session["sp"] = connState.loginInfo.sesId;
                 connState.clientInfo.dingAgentId = dingagentId;
                 connState.clientInfo.wxAgentId = wxagentId;
                 // Counts as an app login only when neither agent id is set and the login type is
                 // not plain web.
                 connState.clientInfo.loginFromApp = (wxagentId == 0 && dingagentId == 0 && loginType != CESEnum_LoginType.NORMAL_WEB);
                 connState.clientInfo.appServer = appServer;
-                connState.loginInfo.loginType = (int)loginType;
+                connState.loginInfo.loginType = loginType;
                 connState.loginInfo.openId = openId;
 
                 ESWeb10.ESWeb10.connInfo connstruct = new ESWeb10.ESWeb10.connInfo();
@@ -120,7 +119,7 @@ namespace ObmeNix.Models
             }
             catch (Exception ex)
             {
-                m_err.SetError(ex.Message,-1, CESEnum_ErrType.CESBrain); 
+                m_err.SetError(ex, -1, CESEnum_ErrType.CESBrain); 
                 StateManager.log.log("用户登录中出现非预期的错误：" + m_err.ErrDescription );
                 return false;
             }
