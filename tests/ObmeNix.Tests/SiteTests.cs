@@ -139,6 +139,11 @@ namespace ObmeNix.Tests
             string page = site.Pages.Get("Form/NewForm?rtId=" + t.RtId);
             // The form opens through ESWeb10's EsFuncBook, whose strings stand behind the absent decoder.
             Assert.True(page.StartsWith("200") && page.Contains("UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5"), page);
+            // A template that is no mobile function is refused with the message table's default text.
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            cTmp plain = site.NewTemplate(site.As(u), ref table);
+            page = site.Pages.Get("Form/NewForm?rtId=" + plain.RtId);
+            Assert.True(page.StartsWith("200") && page.Contains("e420"), page);
         }
 
         [Fact]

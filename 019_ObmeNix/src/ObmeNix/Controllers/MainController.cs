@@ -23,6 +23,13 @@ namespace ObmeNix.Controllers
         {
         }
 
+        // 031's copy of this controller adds the WeChat settings' entry page.
+        [HttpGet]
+        public ViewResult WxSetting()
+        {
+            return View();
+        }
+
         public ActionResult DelWxMp(int mpId)
         {
             if (CurrentEsConnState().assigned == 0)
