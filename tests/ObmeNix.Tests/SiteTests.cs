@@ -76,6 +76,29 @@ namespace ObmeNix.Tests
                 Assert.Contains("跳过", answer);
             }
         }
+
+        [Fact]
+        public void OpenInterface_SubmitWi_TakesTheOwnersWaitingWorkItem_AndReportsAnUnknownOne()
+        {
+            var u = site.NewUser("pw-8");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            var t = site.NewTemplate(site.As(u), ref table);
+            int tId = 71000 + t.ObjId;
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "insert into ES_WfTask (TId, RtId, PId, TType, TName, DelFlag) values (" + tId + ", '" + t.RtId + "', 1, 0, 'Approve', 0)");
+            EsDatabase.Exec(dba, "insert into ES_WorkItem (WiId, RcId, TId, State, RemindText) values ('s" + tId + "', 'r1', " + tId + ", 0, 'please approve')");
+            EsDatabase.Exec(dba, "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('s" + tId + "', " + u.Id + ", 0)");
+            using (var c = site.Client())
+            {
+                Func<string, string> submit = wiId => c.PostAsync("api/MbOpenInterface/SubmitWi", new StringContent(JsonConvert.SerializeObject(
+                    new { Db = EsDatabase.AppDb, UserLogin = u.Login, SourceId = wiId }), Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result;
+                // The item is found and its notice goes to the app's WeChat Work and DingTalk helpers (their servers can't be had).
+                Assert.Equal("", submit("s" + tId));
+                string unknown = submit("none" + tId);
+                Assert.Contains("none" + tId, unknown);
+                Assert.Contains("获取待办任务信息时出错", unknown);
+            }
+        }
     }
 }
 
