@@ -47,6 +47,8 @@ namespace ObmeNix
             {
                FileExtensions = new[] { "cshtml" }
             });
+            // ImportUser/Index's view ~/Controllers/Weixin/WxPermitView.aspx is a WebForms page.
+            ViewEngines.Engines.Add(new WebFormViewEngine());
         }
 
 
