@@ -189,6 +189,44 @@ namespace ObmeNix.Tests
         }
 
         [Fact]
+        public void Query_ShowsItsFirstPage_AndGivesTheNextPagesRows()
+        {
+            var u = site.NewUser("pw-10");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            var st = site.As(u);
+            site.NewTemplate(st, ref table);
+            var dba = site.Dba();
+            for (int i = 1; i <= 23; i++)
+                EsDatabase.Exec(dba, "insert into " + table.Name + " (Item) values ('item " + i + "')");
+            // A query over the template's table and its fields, saved as the designer saves one, granted to the user, and its mobile function.
+            var tables = new ESDBTableRepo();
+            tables.Connect(st);
+            ESDBTable dt = tables.GetAll(new CESType_FilterTable { dtNames = table.Name }, true).Item(table.Name);
+            var q = new ESCore3.cESQry { Name = table.Name, No = table.Name };
+            q.Ds.DtId = dt.Id;
+            q.Ds.DtName = dt.Name;
+            foreach (ESDBField f in dt.Fields)
+                q.AddFld(new cESQryFld { FldId = f.Id, FldName = f.Name, BaseType = f.BaseType, RealName = f.RealName, DtId = dt.Id });
+            var qr = new ESQryRepo();
+            qr.Connect(st, "", "");
+            Assert.True(qr.Save(ref q), qr.ErrDescription);
+            EsDatabase.Exec(dba, "insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R, C, U, D, ReadScope) values (" + (91000 + q.ObjId) + ", " + q.ObjId + ", " + u.Id + ", 0, 1, 0, 0, 0, 0)");
+            EsDatabase.Exec(dba, "insert into ES_MbInventoryList (ListId, ShowType, TitleFldId, IconFldId, LocFldId, FldTitlePos, ColNumEachRow) values ("
+                + (61000 + q.Id) + ", 0, 0, 0, 0, 1, 1)");
+            EsDatabase.Exec(dba, "insert into ES_MbFunc (FuncId, FuncNo, FuncName, LinkType, LinkId, Enable, ListId) values (" + (81000 + q.Id) + ", 'q', 'Query', 1, '"
+                + q.Id + "', 1, " + (61000 + q.Id) + ")");
+
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("Qry/Index?id=" + q.Id);
+            Assert.True(page.StartsWith("200") && page.Contains("<span id=\"pages\">1 / 2</span>"), page);
+            Assert.Equal(20, System.Text.RegularExpressions.Regex.Matches(page, "<td>item [0-9]+</td>").Count);
+            var next = JObject.Parse(site.Pages.Get("Qry/GetPageOfQry?qryId=" + q.Id + "&pageNo=2").Split(new[] { '\n' }, 2)[1]);
+            Assert.True((int)next["ErrNo"] == 0, next.ToString());
+            Assert.Equal(3, (int)next["itemCount"]);
+            Assert.Equal(3, System.Text.RegularExpressions.Regex.Matches((string)next["dv"], "<td>item [0-9]+</td>").Count);
+        }
+
+        [Fact]
         public void TodoSummary_CountsTheUsersWaitingWorkItemsByTask_AndDealingThemStopsAtTheHiddenTaskTables()
         {
             var u = site.NewUser("pw-3");
