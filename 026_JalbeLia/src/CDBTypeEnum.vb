@@ -42,6 +42,7 @@ Public Enum CESEnum_PicOrLink
 End Enum
 Public Enum CESEnum_SetPromptStyleType
     No = -1
+    [Nothing] = -1
     ByLockChange = 0
     Always = 1
 End Enum

@@ -110,7 +110,7 @@ Public Interface IOperator
     '''  <param name="Paste">粘贴</param>
     ''' <param name="bk"></param>
     ''' <remarks></remarks>
-    Sub bookProp(bk As CLDBCommon.CESEnum_BookType, Paste As Boolean, PasteVOnly As Boolean, tmpPropLockFormula As Boolean, pasteKeepFormula As Boolean)
+    Sub bookProp(bk As CESEnum_BookType, Paste As Boolean, PasteVOnly As Boolean, tmpPropLockFormula As Boolean, pasteKeepFormula As Boolean)
 
     ''' <summary>
     ''' 返回当前选中的sheet,第一个,最左上的单元格的RC,从表格1开始
@@ -491,7 +491,7 @@ Public Interface IOperator
     ''' <param name="bkType">0不调事件;1调事件,上传完成事件;2调事件,下载完成事件</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Function openBook(workDir As String, ByRef fileName As String, bkType As CLDBCommon.CESEnum_BookType) As Boolean
+    Function openBook(workDir As String, ByRef fileName As String, bkType As CESEnum_BookType) As Boolean
 
 
     ''' <summary>
@@ -757,7 +757,7 @@ Public Interface IOperator
     ''' <remarks></remarks>
     Sub setRngName(sheetId As Int32, ByVal r1 As Int32, ByVal c1 As Int32, ByVal r2 As Int32, ByVal c2 As Int32, name As String, Optional ByVal chgUsedRange As Boolean = False)
 
-    Sub activeBook(bk As CLDBCommon.CESEnum_BookType)
+    Sub activeBook(bk As CESEnum_BookType)
 
     ''' <summary>
     ''' 读取xls文件的数据
