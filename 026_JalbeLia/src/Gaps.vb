@@ -20,3 +20,42 @@ Friend Class InitParams
     Public ES2011useDpi As Boolean
     Public ES2011fDpi As Single
 End Class
+
+''' <summary>The add-in's operator as the desktop client calls it (JalbeLiaOperator, ProgId JalbeLia.xlOperator).</summary>
+Public Interface IJalbeLiaOperator
+    ReadOnly Property IsEqualOrGreaterExcel2007() As Boolean
+    ReadOnly Property IsWps() As Boolean
+    Sub ShellDoc(ByVal path As String)
+    Function CheckBookOpen() As Boolean
+    Sub UpdateGlobalVariable()
+    Sub ShowAi()
+    Sub refreshExcelPageSetup(Orientation As String, Margin As String, BlackAndWhite As String, PaperSize As String)
+    Function logout() As Boolean
+    Sub TmpNew(Optional classId As Integer = 0)
+    Sub OpenTmp(Optional rtId As String = "", Optional rtName As String = "")
+    Sub NewCase(rtId As String, rtName As String, isNextOne As Boolean, keyOfLastbook As String, isCaxForm As Boolean, needRestoreWorkBench As Boolean, rcId As String, caller As Object, bannerId As Integer, Optional recent As Boolean = True, Optional transData As Dictionary(Of Int32, String) = Nothing)
+    Function InEditMode() As Boolean
+    Sub OpenCase(rcId As String, isReadonly As Boolean, isCaxForm As Boolean, caller As Object, bannerId As Integer, Optional canUpd As Boolean = False, Optional canRedo As Boolean = False, Optional wiId As String = "", Optional showWi As Boolean = True, Optional [async] As Object = Nothing, Optional noCheckAuth As Boolean = True)
+    Sub CopyNewCase(rcId As String, Optional wiId As String = "", Optional bannerId As Integer = -1)
+    Sub DealWi(rcId As String, wiId As String, bannerId As Integer)
+    Sub OpenWi(rcId As String, wiId As String, Optional redo As Boolean = False)
+    Sub ResaveCase(rcId As String, ByRef saveSucceed As Boolean, Optional [async] As Object = Nothing)
+    Sub ExportExl(ByVal fileName As String, ByVal shNames As List(Of String), ByVal data As Object)
+    Sub ExportExl2(ByVal fileName As String, ByVal shName As String, ByVal iSheet As Integer, ByVal data As Object, ByVal iStartRowIndex As Integer)
+    Sub PrintBook(Optional ByVal filename As String = "")
+    Sub ImportData(ByVal fileName As String, ByVal rcIds As String, ByRef shNames As List(Of String), ByRef data As Object)
+    Function readXlsData(ByVal fileName As String, Optional ByVal cursor As Int32 = 1, Optional ByVal fetchSize As Int32 = 0, Optional ByRef toTheEnd As Boolean = False) As Object
+    Sub SaveAsRep(ByVal rcId As String, ByVal nameType As String, ByVal num As Integer, ByRef caseName As String, Optional ByVal fileType As CESEnum_ExportFileType = CESEnum_ExportFileType.ExportFileNormal, Optional ByVal waterMarkXml As String = "")
+    Function CaseSaveAs(filePath As String, rtId As String, rtName As String, ByRef nextWfts As String, Optional resave As Boolean = False) As String
+    Function SaveCase(ByVal beforeClose As Boolean, ByVal noForm As Boolean, ByVal askfillNext As Boolean, ByVal tempSave As Boolean, ByRef errMsg As String, Optional resave As Boolean = False) As Boolean
+    Sub PrintRep(rcId As String, sheetName As String, useCustom As Boolean, printerName As String)
+    Function HasShowDialog() As Boolean
+    Function EsBookCount() As Integer
+    Sub SheetFollowHyperlink(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, Optional ByVal closeAfterOpenLink As Boolean = False)
+    Sub FillDataByCmdLogin(ByVal datasNode As String)
+    Sub OpenCellSelector(ByRef address As String, ByRef activeBookName As String)
+    Sub SetActivateBookByRtId(rtId As String)
+    Function GetTmpFldNameByRng(bookName As String, sheetName As String, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer) As String
+    Function TmpIsOpen(rtId As String) As String
+    Sub AddInitData(rtId As String, destFieldName As String, srcField As Object, Optional isValue As Boolean = True)
+End Interface

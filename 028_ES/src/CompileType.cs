@@ -441,6 +441,8 @@ public enum CESEnum_ExportFileType : int {
     ExportExcel = WordOrExcelOnly, ExportPDF = PdfOnly, ExportPDFAndExcel = All,
     // the facade's case export: a PDF beside the book (XPdf) or the PDF alone (Otif deletes the book's copy)
     XPdf = All, Otif = PdfOnly,
+    // the add-in's export (JalbeLiaOperator.SaveAsRep): the book alone
+    ExportFileNormal = WordOrExcelOnly,
 }
 public enum CESEnum_FWSendState : int {
     /// <summary>
