@@ -59,3 +59,19 @@ Public Interface IJalbeLiaOperator
     Function TmpIsOpen(rtId As String) As String
     Sub AddInitData(rtId As String, destFieldName As String, srcField As Object, Optional isValue As Boolean = True)
 End Interface
+
+''' <summary>
+''' The add-in's globals: the host application that Connect.OnConnection hands over, and the host's version flags that
+''' ExcelAddin.setAppInfo sets from it (WPS is VeltaVia's g_bIsWps).
+''' </summary>
+Friend Module modAddin
+    Friend m_oXl As Microsoft.Office.Interop.Excel.Application
+    Friend g_bRibbonX As Boolean
+    Friend g_bEqualOrGreaterExcel2007 As Boolean
+    Friend g_bEqualOrGreaterExcel2010 As Boolean
+    Friend g_bEqualOrGreaterExcel2013 As Boolean
+    Friend g_bEqualOrGreaterExcel2016 As Boolean
+    Friend g_bIsOffice365 As Boolean
+    ''' <summary>Set while the add-in closes books itself, so that the host's close event leaves them alone.</summary>
+    Friend g_bPassClose As Boolean
+End Module
