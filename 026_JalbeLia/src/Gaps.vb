@@ -75,3 +75,97 @@ Friend Module modAddin
     ''' <summary>Set while the add-in closes books itself, so that the host's close event leaves them alone.</summary>
     Friend g_bPassClose As Boolean
 End Module
+
+''' <summary>The add-in's texts by resource id ("R24549"): VeltaVia's string table, through its ResourceControl.</summary>
+Friend Module ResourceExternal
+    Friend Function LoadResString(ByVal id As String, Optional ByVal defaultText As String = "") As String
+        Return ResourceControl.LoadResString(id, defaultText)
+    End Function
+End Module
+
+''' <summary>What the add-in asks of its host: the host application, its version and kind, and its window.</summary>
+Friend Module TextUtil
+    ''' <summary>The host has the ribbon (Excel 2007 and later).</summary>
+    Friend ReadOnly Property RibbonEnabled As Boolean
+        Get
+            Return g_bRibbonX
+        End Get
+    End Property
+
+    ''' <summary>WPS lacks Office's built-in images, so the ribbon takes its images from the add-in.</summary>
+    Friend ReadOnly Property UseCustomImages As Boolean
+        Get
+            Return g_bIsWps
+        End Get
+    End Property
+
+    Friend ReadOnly Property IsXlVerEx2007 As Boolean
+        Get
+            Return g_bEqualOrGreaterExcel2007
+        End Get
+    End Property
+
+    Friend ReadOnly Property IsXlWps As Boolean
+        Get
+            Return g_bIsWps
+        End Get
+    End Property
+
+    Friend ReadOnly Property ExcelApp As Object
+        Get
+            Return m_oXl
+        End Get
+    End Property
+
+    Friend Sub SetActiveWnd(ByVal hwnd As Integer)
+        NativeMethods.SetForegroundWindow(New IntPtr(hwnd))
+    End Sub
+End Module
+
+''' <summary>Keys sent to a part of the host's window (the ribbon's active tab when the host has no ribbon to call).</summary>
+Friend NotInheritable Class KeyboardHelper
+    Friend Enum KeyTarget
+        kActiveRibbonTab
+    End Enum
+
+    Friend Shared Sub SendKeys(ByVal target As KeyTarget, ByVal keys As String, ByVal hwnd As Object)
+        System.Windows.Forms.SendKeys.SendWait(keys)
+    End Sub
+End Class
+
+''' <summary>The ribbon's top menus whose items the add-in fills at run time (TopMenu_2, TopMenu_3 in the ribbon's state).</summary>
+Friend Enum CESEnum_TopMenu
+    Reports = 2
+    Design = 3
+End Enum
+
+''' <summary>
+''' The ribbon's state: the ribbon's markup (CustomUI.xml beside the add-in) and its commands (CustomUIState.xml), each
+''' command a node by id whose attributes (Visible, MenuPara, rtId, Label …) the menus read; and the state of the
+''' active book that the operator keeps for the ribbon's callbacks.
+''' </summary>
+Friend Module CustomUIState
+    Friend BookType As CESEnum_BookType = CESEnum_BookType.BkNone
+    Friend NotCaseBook As Boolean = True
+    Friend PrintEnabled As Boolean
+    Friend Security As Boolean
+    Private m_oState As Xml.XmlDocument
+
+    Friend Function readFile(ByVal name As String) As String
+        Return IO.File.ReadAllText(IO.Path.Combine(My.Application.Info.DirectoryPath, name & ".xml"))
+    End Function
+
+    Friend Sub getUIState()
+        m_oState = New Xml.XmlDocument
+        m_oState.LoadXml(readFile("CustomUIState"))
+    End Sub
+
+    Friend Function getNode(ByVal id As String) As Xml.XmlElement
+        If m_oState Is Nothing Then getUIState()
+        Return CType(m_oState.SelectSingleNode("//*[@id='" & id & "']"), Xml.XmlElement)
+    End Function
+
+    Friend Function getDynamicMenuNode(ByVal topMenu As CESEnum_TopMenu) As Xml.XmlElement
+        Return getNode("TopMenu_" & CInt(topMenu))
+    End Function
+End Module
