@@ -13,6 +13,17 @@ internal static class ES2012
 {
     private static int Main(string[] args)
     {
+        // The add-in starts it as "<folder>\ES2012.exe": Mono then takes the folder above for the program's own, where
+        // neither its libraries nor server.ini lie; it runs again in a domain based on its real folder.
+        string dir = System.IO.Path.GetDirectoryName(typeof(ES2012).Assembly.Location.Replace('\\', '/'));
+        if (System.IO.Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory).TrimEnd('/') != dir)
+            return AppDomain.CreateDomain("ES2012", null, new AppDomainSetup { ApplicationBase = dir })
+                .ExecuteAssembly(System.IO.Path.Combine(dir, "ES2012.exe"), args);
+        return SignIn(args);
+    }
+
+    private static int SignIn(string[] args)
+    {
         if (args.Length < 7)
         {
             Console.Error.WriteLine("ES2012 (stand-in): no sign-in given; expected 1 \"<workbook>\" server port appDb user password.");
