@@ -69,9 +69,9 @@ Friend Class ConnectBase
                 m_sLanguageDefault = System.Globalization.CultureInfo.CurrentCulture.ToString()
             End If
 
-            ObtaTor.SettingXmlHelper.SetAppPath(My.Application.Info.DirectoryPath)
+            SettingXmlHelper.SetAppPath(My.Application.Info.DirectoryPath)
 
-            Dim sLanguageID As String = ObtaTor.SettingXmlHelper.GetLanguage()
+            Dim sLanguageID As String = SettingXmlHelper.GetLanguage()
             ' Any language id not in this list leaves the thread culture unchanged.
             If ItemExists(sLanguageID, "zh-cn,en,zh-tw,ja,ko,th,vi,ar,da,de,fr,id,it,pt,es,sv,ru,default", ",") = False Then Exit Sub
             If sLanguageID <> "default" Then
@@ -1159,7 +1159,7 @@ Friend Class ConnectBase
             If TypeOf Sh Is Excel.Worksheet = False Then
                 Exit Sub
             End If
-            If CustomUIState.BookType = EsCore.Common.Constant.CESEnum_BookType.BkCase Then
+            If CustomUIState.BookType = CESEnum_BookType.BkCase Then
                 ' A Target of B3:D5 gives r1=3, c1=2, r2=5, c2=4.
                 Dim r1, c1, r2, c2 As Integer
                 With Target
@@ -1274,7 +1274,7 @@ Friend Class ConnectBase
             ' The template book part below runs even without a case book. It needs only a live
             ' Excel object.
             If valid_m_oApp() = False Then Exit Sub
-            If CustomUIState.BookType = EsCore.Common.Constant.CESEnum_BookType.BkTmp Then
+            If CustomUIState.BookType = CESEnum_BookType.BkTmp Then
                 Try
                     g_oOperator.CustomUIMenuState(CESEnum_MenuPara.AttachActionFld, False)
                     g_oOperator.CustomUIMenuState(CESEnum_MenuPara.FldProp, False)
@@ -1300,7 +1300,7 @@ Friend Class ConnectBase
             If TypeOf sh Is Excel.Worksheet = False Then
                 Exit Sub
             End If
-            If CustomUIState.BookType = EsCore.Common.Constant.CESEnum_BookType.BkCase Then
+            If CustomUIState.BookType = CESEnum_BookType.BkCase Then
                 Dim r1, c1, r2, c2 As Integer
                 With Target
                     r1 = .Row
@@ -1558,7 +1558,7 @@ Friend Class ConnectBase
             If Wb Is Nothing Then
                 Exit Sub
             End If
-            If SaveAsUI AndAlso g_bEqualOrGreaterExcel2013 AndAlso CustomUIState.BookType = EsCore.Common.Constant.CESEnum_BookType.BkCase Then
+            If SaveAsUI AndAlso g_bEqualOrGreaterExcel2013 AndAlso CustomUIState.BookType = CESEnum_BookType.BkCase Then
                 '数据库设置报表可以另存为新的数据库文件，禁用另存为 ui 在新数据库中文件打开时候 Rollback不起作用导致报表文件关闭不掉，导致
                 '新的数据库文件删除不掉，转移失败。
                 Cancel = True
@@ -1567,7 +1567,7 @@ Friend Class ConnectBase
             m_oApp.DisplayAlerts = False
             ' Before Excel 2013, Excel's save of a case book is always cancelled before OnSave. On
             ' 2013 or later a plain save reaches OnSave with Cancel False.
-            If Not g_bEqualOrGreaterExcel2013 AndAlso CustomUIState.BookType = EsCore.Common.Constant.CESEnum_BookType.BkCase Then
+            If Not g_bEqualOrGreaterExcel2013 AndAlso CustomUIState.BookType = CESEnum_BookType.BkCase Then
                 Cancel = True
             End If
             g_oXlMain.OnSave(Wb.FullName, Cancel)
@@ -1597,7 +1597,7 @@ Friend Class ConnectBase
     Private Function NeedHookExlEvent_(ByVal hookOnlyOnCase As Boolean) As Boolean
         Try
             If _bLogined = False OrElse CustomUIState.BookType <= 0 _
-                    OrElse (hookOnlyOnCase AndAlso CustomUIState.BookType <> EsCore.Common.Constant.CESEnum_BookType.BkCase) Then
+                    OrElse (hookOnlyOnCase AndAlso CustomUIState.BookType <> CESEnum_BookType.BkCase) Then
                 Exit Function
             End If
             Return True

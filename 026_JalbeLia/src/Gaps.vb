@@ -74,6 +74,18 @@ Friend Module modAddin
     Friend g_bIsOffice365 As Boolean
     ''' <summary>Set while the add-in closes books itself, so that the host's close event leaves them alone.</summary>
     Friend g_bPassClose As Boolean
+
+    Friend Function ItemExists(ByVal itemName As String, ByVal itemList As String, ByVal splitChar As String) As Boolean
+        Return PubFunc.ItemExists(itemName, itemList, splitChar)
+    End Function
+
+    Friend Sub ShowError(ByVal msg As String, ByVal source As String)
+        MessageBox.Show(msg, source, MessageBoxButtons.OK, MessageBoxIcon.Error)
+    End Sub
+
+    Friend Sub ShowError(ByVal ex As Exception, ByVal source As String)
+        ShowError(ex.Message, source)
+    End Sub
 End Module
 
 ''' <summary>The add-in's texts by resource id ("R24549"): VeltaVia's string table, through its ResourceControl.</summary>
