@@ -52,7 +52,7 @@ Module AppState
     Public CurrentUser As ESUser
     Public Home As ESHome
     Public XlMain As JalbeLia.ESXlMain
-    Public SessionManager As PictureCopier
+    Public SessionManager As cESM
     Public UserOptions As CESType_UserOption
     Public HostName As String
 
