@@ -17,9 +17,9 @@ Public Class AdminTests
     Public Sub AnAutoFillPlanIsSavedOnce()
         Dim name As String = "Stock " & DateTime.Now.Ticks
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim answer As String = m_site.Pages.Open("ESWeb10/ESWeb10/SetESAFPlan.aspx?op=save", "name=" & name & "&sch=0|1|1111111|1|1|08:30|1|0&rtIds=", True)
+        Dim answer As String = m_site.Pages.Open("SetESAFPlan.aspx?op=save", "name=" & name & "&sch=0|1|1111111|1|1|08:30|1|0&rtIds=", True)
         Assert.Matches("isOk\W+true", answer)
-        Assert.Matches("errNum\W+54709", m_site.Pages.Open("ESWeb10/ESWeb10/SetESAFPlan.aspx?op=save", "name=" & name & "&sch=0|1|1111111|1|1|08:30|1|0&rtIds=", True))
+        Assert.Matches("errNum\W+54709", m_site.Pages.Open("SetESAFPlan.aspx?op=save", "name=" & name & "&sch=0|1|1111111|1|1|08:30|1|0&rtIds=", True))
     End Sub
 
     ''' <summary>The user page (sysUser.aspx) saves a new user of a department, as the administrator fills it; a user without a name is refused.</summary>
@@ -28,7 +28,7 @@ Public Class AdminTests
         Dim login As String = "kfisher" & DateTime.Now.ToString("HHmmssfff")
         m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim url As String = "ESWeb10/ESWeb10/sysUser.aspx?deptId=74&deptName=Logistics"
+        Dim url As String = "sys/sysUser.aspx?deptId=74&deptName=Logistics"
         Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
         For Each radio As String In form.Keys.Where(Function(k) k.StartsWith("rdo")).ToList()
             form.Remove(radio)
@@ -52,8 +52,8 @@ Public Class AdminTests
     <Fact>
     Public Sub TheRolesAndTheirMembersAreListed()
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Assert.Contains(">Administrators<", m_site.Pages.Open("ESWeb10/ESWeb10/sysRolesSet.aspx"))
-        Dim members As String = m_site.Pages.Open("ESWeb10/ESWeb10/sysRole.aspx?roleId=2&roleName=Administrators")
+        Assert.Contains(">Administrators<", m_site.Pages.Open("sys/sysRolesSet.aspx"))
+        Dim members As String = m_site.Pages.Open("sys/sysRole.aspx?roleId=2&roleName=Administrators")
         Assert.True(members.Contains(">Admin<"), members)
     End Sub
 
@@ -68,7 +68,7 @@ Public Class AdminTests
         m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
         For Each audit As String() In {New String() {"75", "rdoPass", ""}, New String() {"76", "rdoNotPass", "Unknown to the staff office"}}
-            Dim url As String = "ESWeb10/ESWeb10/sysRegUser.aspx?userId=" & audit(0) & "&deptId=74&deptName=Logistics"
+            Dim url As String = "sys/sysRegUser.aspx?userId=" & audit(0) & "&deptId=74&deptName=Logistics"
             Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
             form("audit") = audit(1)
             form("txtReason") = audit(2)
@@ -86,7 +86,7 @@ Public Class AdminTests
         Dim no As String = "D" & DateTime.Now.ToString("HHmmssfff")
         m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim url As String = "ESWeb10/ESWeb10/sysDept.aspx?superDeptId=74&superDeptName=Logistics"
+        Dim url As String = "sys/sysDept.aspx?superDeptId=74&superDeptName=Logistics"
         For Each name As String In {"Inbound", "Outbound"}
             Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
             form("txtNo") = no
@@ -105,7 +105,7 @@ Public Class AdminTests
         Dim table As ESRtTable = Nothing
         Dim t As cTmp = m_site.NewTemplate("Leases", table)
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim url As String = "ESWeb10/ESWeb10/sysTmpAuth.aspx?rtId=" & t.RtId & "&rtName=Leases"
+        Dim url As String = "sys/sysTmpAuth.aspx?rtId=" & t.RtId & "&rtName=Leases"
         Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
         For Each button As String In form.Keys.Where(Function(k) k.StartsWith("btn")).ToList()
             form.Remove(button)
@@ -126,7 +126,7 @@ Public Class AdminTests
         m_site.AppSql("delete from ES_Log where UserId = 1 and OpTime < '2024-03-06'")
         m_site.AppSql("insert into ES_Log (LogId, LogType, OpTime, UserId, UserName, OpDesc) select 'L' || i, 1, timestamp '2024-03-05 08:00' + i * interval '1 minute', 1, 'Logger', 'Entry ' || i from generate_series(1, 25) i")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim url As String = "ESWeb10/ESWeb10/log.aspx?type=5&startdate=2024-03-05&enddate=2024-03-05"
+        Dim url As String = "Appfunc/log.aspx?type=5&startdate=2024-03-05&enddate=2024-03-05"
         Dim first As String = m_site.Pages.Open(url)
         Assert.True(Text.RegularExpressions.Regex.Matches(first, ">Logger<").Count = 20, first)
         Dim form As Dictionary(Of String, String) = Site.FormFields(first)

@@ -96,7 +96,7 @@ Public Class DataQueryTests
     <Fact>
     Public Sub TheServiceDescribesItsWebMethods()
         Using c = m_site.Client()
-            Dim wsdl As String = c.GetStringAsync("ESWeb10/ESWeb10/DataQuery.asmx?wsdl").Result
+            Dim wsdl As String = c.GetStringAsync("DataQuery.asmx?wsdl").Result
             Assert.Contains("GetToDoListByLoginName", wsdl)
             Assert.Contains("GetReportsByName", wsdl)
         End Using
@@ -109,7 +109,7 @@ Public Class DataQueryTests
             "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>nobody</User><Password>x</Password></MySoapHeader></soap:Header>" &
             "<soap:Body><GetToDoList xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db><queryParams></queryParams><outerFields></outerFields><orderBy></orderBy></GetToDoList></soap:Body></soap:Envelope>"
         Using c = m_site.Client()
-            Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
+            Dim req As New HttpRequestMessage(HttpMethod.Post, "DataQuery.asmx")
             req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")
             req.Headers.Add("SOAPAction", """http://www.dormero.com/GetToDoList""")
             Dim resp = c.SendAsync(req).Result
@@ -125,13 +125,13 @@ Public Class DataQueryTests
     End Function
 
     Private Function Ask(method As String, args As String, status As Net.HttpStatusCode) As String
-        File.WriteAllText(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10", "WebServiceConfig.xml"),
+        File.WriteAllText(Path.Combine(m_site.Root, "WebServiceConfig.xml"),
             "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users><User name=""crm"" password=""s3"" /></Users></Security></WebServiceConfig>")
         Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
             "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>crm</User><Password>s3</Password></MySoapHeader></soap:Header>" &
             "<soap:Body><" & method & " xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db>" & args & "</" & method & "></soap:Body></soap:Envelope>"
         Using c = m_site.Client()
-            Dim req As New HttpRequestMessage(HttpMethod.Post, "ESWeb10/ESWeb10/DataQuery.asmx")
+            Dim req As New HttpRequestMessage(HttpMethod.Post, "DataQuery.asmx")
             req.Content = New StringContent(soap, Encoding.UTF8, "text/xml")
             req.Headers.Add("SOAPAction", """http://www.dormero.com/" & method & """")
             Dim resp = c.SendAsync(req).Result

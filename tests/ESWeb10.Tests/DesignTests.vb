@@ -18,7 +18,7 @@ Public Class DesignTests
         Dim table As Lorsario.Zenvaro.Core.ESRtTable = Nothing
         Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Contracts", table)
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim url As String = "ESWeb10/ESWeb10/sysTmpDesigner.aspx?rtId=" & t.RtId & "&rtName=Contracts"
+        Dim url As String = "sys/sysTmpDesigner.aspx?rtId=" & t.RtId & "&rtName=Contracts"
         Dim page As String = m_site.Pages.Open(url)
         Assert.True(page.Contains(">Admin<"), page)
         Dim form As Dictionary(Of String, String) = Site.FormFields(page)

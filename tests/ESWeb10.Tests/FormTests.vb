@@ -18,7 +18,7 @@ Public Class FormTests
         Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Orders", table)
         m_site.AppSql("update ES_TmpAdd set TmpFile = decode('504b0304', 'hex') where RtId = '" & t.RtId & "'")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim page As String = m_site.Pages.Open("ESWeb10/ESWeb10/Main1.aspx?repref=" & t.RtId)
+        Dim page As String = m_site.Pages.Open("Appfunc/main.aspx?repref=" & t.RtId)
         Assert.Contains("ES.ActiveBook.pageLoadError = true", page)
         Assert.Contains("showError.aspx?errMessage=Error in cESM.CaseNew: Field 'rtid' not defined in table ''", System.Web.HttpUtility.UrlDecode(page))
     End Sub
@@ -29,9 +29,9 @@ Public Class FormTests
     <Fact>
     Public Sub AWorkbookIsUploadedForImportAndOtherFilesRefused()
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Assert.Matches("""isOk"":true.*""fileName"":""Orders.xlsx""", m_site.Pages.Upload("ESWeb10/ESWeb10/UpLoadImportExcel.aspx", "Orders.xlsx", "PK").Replace("\""", """"))
+        Assert.Matches("""isOk"":true.*""fileName"":""Orders.xlsx""", m_site.Pages.Upload("UpLoadImportExcel.aspx", "Orders.xlsx", "PK").Replace("\""", """"))
         Assert.Single(IO.Directory.GetFiles(m_site.Root, "Orders.xlsx", IO.SearchOption.AllDirectories))
-        Assert.Matches("""isOk"":false.*""errMsg"":""不支持 .xlsb 文件""", m_site.Pages.Upload("ESWeb10/ESWeb10/UpLoadImportExcel.aspx", "Orders.xlsb", "PK").Replace("\""", """"))
-        Assert.Matches("""isOk"":false.*""errMsg"":""只能上传 Excel 文件", m_site.Pages.Upload("ESWeb10/ESWeb10/UpLoadImportExcel.aspx", "Orders.txt", "Item").Replace("\""", """"))
+        Assert.Matches("""isOk"":false.*""errMsg"":""不支持 .xlsb 文件""", m_site.Pages.Upload("UpLoadImportExcel.aspx", "Orders.xlsb", "PK").Replace("\""", """"))
+        Assert.Matches("""isOk"":false.*""errMsg"":""只能上传 Excel 文件", m_site.Pages.Upload("UpLoadImportExcel.aspx", "Orders.txt", "Item").Replace("\""", """"))
     End Sub
 End Class

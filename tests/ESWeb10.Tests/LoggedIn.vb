@@ -33,7 +33,7 @@ Public Class PageHost
     Public Sub LogIn(db As String, userId As Integer)
         m_session = New HttpSessionStateContainer(Guid.NewGuid().ToString("N").Substring(0, 24), New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
-        Dim ctx As HttpContext = Context(New Request("ESWeb10/ESWeb10/Main1.aspx", "", Nothing, False))
+        Dim ctx As HttpContext = Context(New Request("Appfunc/main.aspx", "", Nothing, False))
         Dim thisConn As New connInfo
         Dim st As CESTypeConnState = DBHelper.GetConnBeforeLogin("127.0.0.1", 7777, db, Path.Combine(HttpRuntime.BinDirectory, "server.ini"))
         st.isWeb = True

@@ -103,14 +103,14 @@ Public Class LoginTests
     <Fact>
     Public Sub TheLoginIsRefusedByTheLicenceCheck()
         Using c = m_site.Client()
-            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/ESWebIndex.aspx").Result
+            Dim page As String = c.GetStringAsync("index.aspx").Result
             Dim form As Dictionary(Of String, String) = Site.FormFields(page)
             form("txtServerName") = "127.0.0.1"
             form("txtDB") = AppSite.AppDb
             form("txtUid") = "admin"
             form("txtPwd") = "x"
             form("btnSubmit") = "OK"
-            Dim answer As String = c.PostAsync("ESWeb10/ESWeb10/ESWebIndex.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
+            Dim answer As String = c.PostAsync("index.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
             Assert.Matches("id=""lblStatus""[^>]*>[^<]*no licence is registered", answer)
         End Using
     End Sub
@@ -121,7 +121,7 @@ Public Class LoginTests
         Using c = m_site.Client()
             Dim form As New Dictionary(Of String, String) From {{"uLogin", "admin"}, {"uPwd", "x"}, {"uDB", AppSite.AppDb}, {"uOp", "login"}}
             c.DefaultRequestHeaders.Add("xh-id", "7")
-            Dim answer As String = c.PostAsync("ESWeb10/ESWeb10/RequestUrl_customLogin.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
+            Dim answer As String = c.PostAsync("RequestUrl/customLogin.aspx", New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
             Assert.Matches("""isOk"":false.*no licence is registered", answer)
         End Using
     End Sub
@@ -142,19 +142,19 @@ Public Class PagesBeforeLoginTests
     <Fact>
     Public Sub ThePagesOnESVbPubStopAtItsHiddenColumnNames()
         Using c = m_site.Client()
-            Dim answer = c.GetAsync("ESWeb10/ESWeb10/noticeList.aspx?svr=127.0.0.1&app=" & AppSite.AppDb).Result
+            Dim answer = c.GetAsync("Appfunc/noticeList.aspx?svr=127.0.0.1&app=" & AppSite.AppDb).Result
             Assert.Equal(500, CInt(answer.StatusCode))
             Assert.Contains("hidden string 1626 of StringProtection.StringDecoder.Decode", answer.Content.ReadAsStringAsync().Result)
         End Using
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Assert.Contains("hidden string 1626 of StringProtection.StringDecoder.Decode", m_site.Pages.Open("ESWeb10/ESWeb10/Doing.aspx"))
+        Assert.Contains("hidden string 1626 of StringProtection.StringDecoder.Decode", m_site.Pages.Open("Appfunc/Doing.aspx"))
     End Sub
 
     ''' <summary>getImgCode.aspx draws the login's verification code as a picture that the browser then loads.</summary>
     <Fact>
     Public Sub TheVerificationCodeIsDrawnAsAPicture()
         Using c = m_site.Client()
-            Dim answer As String = c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=0").Result
+            Dim answer As String = c.GetStringAsync("getImgCode.aspx?sType=0").Result
             Dim img = Text.RegularExpressions.Regex.Match(answer, """isOk"":true,""oImg"":""([^""]+)""")
             Assert.True(img.Success, answer)
             Dim picture As Byte() = c.GetByteArrayAsync("ESWeb10/" & img.Groups(1).Value).Result
@@ -166,8 +166,8 @@ Public Class PagesBeforeLoginTests
     <Fact>
     Public Sub AMissingCodeOrTypeAnswersItsError()
         Using c = m_site.Client()
-            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""没有发送验证码""", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx?sType=1").Result)
-            Assert.Matches("""errNum"":484.*""errMsg"":""没有指定操作类型", c.GetStringAsync("ESWeb10/ESWeb10/getImgCode.aspx").Result)
+            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""没有发送验证码""", c.GetStringAsync("getImgCode.aspx?sType=1").Result)
+            Assert.Matches("""errNum"":484.*""errMsg"":""没有指定操作类型", c.GetStringAsync("getImgCode.aspx").Result)
         End Using
     End Sub
 
@@ -175,7 +175,7 @@ Public Class PagesBeforeLoginTests
     <Fact>
     Public Sub TheErrorWindowShowsTheErrorAsText()
         Using c = m_site.Client()
-            Dim page As String = c.GetStringAsync("ESWeb10/ESWeb10/Main/showError.aspx?errNumber=3859&errMessage=" & Uri.EscapeDataString("Disk ""D"" & tape full")).Result
+            Dim page As String = c.GetStringAsync("Main/showError.aspx?errNumber=3859&errMessage=" & Uri.EscapeDataString("Disk ""D"" & tape full")).Result
             Assert.Contains(">3859<", page)
             Assert.Contains("Disk &quot;D&quot; &amp; tape full", page)
         End Using
@@ -188,14 +188,14 @@ Public Class PagesBeforeLoginTests
         Dim login As String = "jroe" & DateTime.Now.ToString("HHmmss")
         For i As Integer = 1 To 2
             Using c = m_site.Client()
-                Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb).Result)
+                Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync("Main/userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb).Result)
                 form("txtName") = "Jane Roe"
                 form("txtLogin") = login
                 form("txtPwd") = "s3cret"
                 form("btnSubmit") = "OK"
                 form.Remove("btnReset")
                 form.Remove("btnBack")
-                Dim resp = c.PostAsync("ESWeb10/ESWeb10/main_userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb, New FormUrlEncodedContent(form)).Result
+                Dim resp = c.PostAsync("Main/userreqN.aspx?svr=127.0.0.1&db=" & AppSite.AppDb, New FormUrlEncodedContent(form)).Result
                 Dim body As String = resp.Content.ReadAsStringAsync().Result
                 Assert.True(resp.IsSuccessStatusCode, body)
                 Assert.True(m_site.AppRows("select 1 from ES_User where UserLogin = '" & login & "' and AccState = " & CInt(CESEnum_AccState.waitAudit)) = 1, body)
@@ -212,7 +212,7 @@ Public Class PagesBeforeLoginTests
         m_site.SysSql("update ES_SysInfo set UseSMS = 1 where Id = 1")
         m_site.AppSql("delete from ES_User where UserId = 78")
         m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState, MobilePhone) values (78, 0, 0, 'Mia Chen', 'mchen', 'old', 0, '13800000078')")
-        Dim url As String = "ESWeb10/ESWeb10/frmPubResetPwd.aspx?server=127.0.0.1&app=" & AppSite.AppDb & "&userLogin=mchen"
+        Dim url As String = "frmPubResetPwd.aspx?server=127.0.0.1&app=" & AppSite.AppDb & "&userLogin=mchen"
         Using c = m_site.Client()
             Dim post As Func(Of Dictionary(Of String, String), String) = Function(f) c.PostAsync(url, New FormUrlEncodedContent(f)).Result.Content.ReadAsStringAsync().Result
             Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync(url).Result)

@@ -31,10 +31,10 @@ Public Class PagesTests
         m_site.AppSql("insert into ES_Banner (BannerId, BannerName, BuiltIn, BuiltInId, OrdNo, ShowLeftTree) values (91, 'Sales', 0, 0, 1, 1), (92, 'Audit', 0, 0, 2, 1)")
         m_site.AppSql("insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R) values (9191, 91, 1, 0, 1)")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim head As String = m_site.Pages.Open("ESWeb10/ESWeb10/head.aspx")
+        Dim head As String = m_site.Pages.Open("Main/head.aspx")
         Assert.Matches("href=""left_begin1.aspx\?bannerId=91""[^<]*<img[^>]*/>Sales", head)
         Assert.DoesNotContain("Audit", head)
-        Dim menu As String = m_site.Pages.Open("ESWeb10/ESWeb10/left_begin1.aspx?bannerId=91")
+        Dim menu As String = m_site.Pages.Open("Main/left_begin1.aspx?bannerId=91")
         Assert.Matches("href=""../main/todolist.aspx""[^>]*>待办工作</a>[\s\S]*href=""../Appfunc/havedone.aspx""[^>]*>已办工作</a>[\s\S]*href=""../Appfunc/doing.aspx""[^>]*>在办工作</a>", menu)
     End Sub
 End Class

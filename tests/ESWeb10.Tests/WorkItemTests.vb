@@ -21,7 +21,7 @@ Public Class WorkItemTests
         m_site.AppSql("insert into ES_WorkItem (WiId, State, TId, RcId, CreBy, CreByName, CreDate, WiDesc) values ('WT802', 0, 802, 'RC802', 1, 'Admin', localtimestamp, 'Check order 802')")
         m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT802', 1, 0)")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Dim url As String = "ESWeb10/ESWeb10/todoBatch.aspx?tid=802&rtid=" & t.RtId & "&swiIds=WT802&srcIds=RC802"
+        Dim url As String = "Main/todoBatch.aspx?tid=802&rtid=" & t.RtId & "&swiIds=WT802&srcIds=RC802"
         Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
         form("btnOk") = "OK"
         form.Remove("btnCancel")

@@ -1,0 +1,1 @@
+chgPwd.aspx
