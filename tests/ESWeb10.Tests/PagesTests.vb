@@ -15,11 +15,46 @@ Public Class PagesTests
     Public Sub EveryPageOpens()
         m_site.Pages.LogIn(AppSite.AppDb, 1)
         Dim failed As New List(Of String)
-        For Each f As String In Directory.GetFiles(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10"), "*.aspx", SearchOption.AllDirectories)
-            Dim page As String = m_site.Pages.Open(f.Substring(m_site.Root.Length + 1).Replace("\", "/"))
+        For Each f As String In Markup(m_site.Root)
+            Dim page As String = m_site.Pages.Open(f)
             If page.Contains("ParseException") OrElse page.Contains("CompilationException") OrElse page.Contains("HttpCompileException") Then failed.Add(f & ": " & page.Substring(0, Math.Min(600, page.Length)))
         Next
         Assert.True(failed.Count = 0, String.Join(vbLf & vbLf, failed))
+    End Sub
+
+    ''' <summary>The pages' markup (path from the web root) in the web root and its folders, a folder linked under a second
+    ''' name (main, Sa) and a page's second name (Appfunc/doing.aspx …) counted once.</summary>
+    Private Shared Function Markup(root As String) As List(Of String)
+        Dim pages As New List(Of String)
+        For Each dir As String In {root}.Concat(Directory.GetDirectories(root))
+            If dir <> root AndAlso (File.GetAttributes(dir).HasFlag(FileAttributes.ReparsePoint) OrElse {"bin", "obj", "ESWeb10"}.Contains(Path.GetFileName(dir))) Then Continue For
+            For Each f As String In Directory.GetFiles(dir, "*.aspx")
+                If Not File.GetAttributes(f).HasFlag(FileAttributes.ReparsePoint) Then pages.Add(f.Substring(root.Length + 1))
+            Next
+        Next
+        Return pages
+    End Function
+
+    ''' <summary>Every link and redirect of the site (Links.txt: the code that writes it, the page that opens it, the targets as
+    ''' written) resolves, from that page's folder and in the link's own case, to a markup file: Mono 6.8 keeps the paths
+    ''' case-sensitive under the start script's MONO_IOMAP=all.</summary>
+    <Fact>
+    Public Sub EveryLinkOpensAPage()
+        Dim failed As New List(Of String)
+        For Each line As String In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Links.txt"))
+            If line.StartsWith("#") OrElse line = "" Then Continue For
+            Dim cells As String() = line.Split(vbTab(0))
+            Dim code As String = File.ReadAllText(Path.Combine(m_site.Root, "ESWeb10", "ESWeb10", cells(0)))
+            Dim cls As String = Text.RegularExpressions.Regex.Match(code, "Class (\w+)").Groups(1).Value
+            Dim from As String = Path.Combine(m_site.Root, cells(1))
+            If Not File.Exists(from) OrElse (code.Contains("Inherits ESBasePage") AndAlso Not File.ReadAllText(from).Contains("ESWeb10.ESWeb10." & cls & """")) Then failed.Add(cells(1) & " is not the markup of " & cls)
+            For Each target As String In cells.Skip(2)
+                Dim url As New Uri(New Uri("http://site/" & cells(1)), target.Replace("~/", "/"))
+                If Not code.Contains("""" & target) AndAlso Not code.Contains("'" & target) Then failed.Add(cells(0) & " writes no " & target)
+                If Not File.Exists(m_site.Root & url.AbsolutePath) Then failed.Add(cells(1) & ": " & target & " opens no markup")
+            Next
+        Next
+        Assert.True(failed.Count = 0, String.Join(vbLf, failed))
     End Sub
 
     ''' <summary>The main page's menu: its head (head.aspx) shows the banners granted to the user, each opening its menu tree
