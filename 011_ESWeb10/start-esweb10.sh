@@ -8,7 +8,7 @@ root=${ESWEB10_ROOT:-$(cd "$(dirname "$0")/src" && pwd)}
 port=${ESWEB10_PORT:-8091}
 run=${ESWEB10_RUN:-/tmp/esweb10}
 # The pages write the files they hand out (verify-code pictures, exports) into the site's chart folder.
-mkdir -p "$run" "$root/ESWeb10/chart"
+mkdir -p "$run" "$root/chart"
 if [ "$1" = "stop" ]; then
     [ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null || true
     [ -f "$run/fcgi.pid" ] && kill "$(cat "$run/fcgi.pid")" 2>/dev/null || true

@@ -29,9 +29,9 @@ Public Class FormTests
     <Fact>
     Public Sub AWorkbookIsUploadedForImportAndOtherFilesRefused()
         m_site.Pages.LogIn(AppSite.AppDb, 1)
-        Assert.Matches("""isOk"":true.*""fileName"":""Orders.xlsx""", m_site.Pages.Upload("UpLoadImportExcel.aspx", "Orders.xlsx", "PK").Replace("\""", """"))
+        Assert.Matches("""isOk"":true.*""fileName"":""Orders.xlsx""", m_site.Pages.Upload("RequestUrl/UpLoadImportExcel.aspx", "Orders.xlsx", "PK").Replace("\""", """"))
         Assert.Single(IO.Directory.GetFiles(m_site.Root, "Orders.xlsx", IO.SearchOption.AllDirectories))
-        Assert.Matches("""isOk"":false.*""errMsg"":""不支持 .xlsb 文件""", m_site.Pages.Upload("UpLoadImportExcel.aspx", "Orders.xlsb", "PK").Replace("\""", """"))
-        Assert.Matches("""isOk"":false.*""errMsg"":""只能上传 Excel 文件", m_site.Pages.Upload("UpLoadImportExcel.aspx", "Orders.txt", "Item").Replace("\""", """"))
+        Assert.Matches("""isOk"":false.*""errMsg"":""不支持 .xlsb 文件""", m_site.Pages.Upload("RequestUrl/UpLoadImportExcel.aspx", "Orders.xlsb", "PK").Replace("\""", """"))
+        Assert.Matches("""isOk"":false.*""errMsg"":""只能上传 Excel 文件", m_site.Pages.Upload("RequestUrl/UpLoadImportExcel.aspx", "Orders.txt", "Item").Replace("\""", """"))
     End Sub
 End Class

@@ -154,10 +154,10 @@ Public Class PagesBeforeLoginTests
     <Fact>
     Public Sub TheVerificationCodeIsDrawnAsAPicture()
         Using c = m_site.Client()
-            Dim answer As String = c.GetStringAsync("getImgCode.aspx?sType=0").Result
+            Dim answer As String = c.GetStringAsync("RequestUrl/getImgCode.aspx?sType=0").Result
             Dim img = Text.RegularExpressions.Regex.Match(answer, """isOk"":true,""oImg"":""([^""]+)""")
             Assert.True(img.Success, answer)
-            Dim picture As Byte() = c.GetByteArrayAsync("ESWeb10/" & img.Groups(1).Value).Result
+            Dim picture As Byte() = c.GetByteArrayAsync(img.Groups(1).Value).Result
             Assert.Equal("GIF", Text.Encoding.ASCII.GetString(picture, 0, 3))
         End Using
     End Sub
@@ -166,8 +166,8 @@ Public Class PagesBeforeLoginTests
     <Fact>
     Public Sub AMissingCodeOrTypeAnswersItsError()
         Using c = m_site.Client()
-            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""没有发送验证码""", c.GetStringAsync("getImgCode.aspx?sType=1").Result)
-            Assert.Matches("""errNum"":484.*""errMsg"":""没有指定操作类型", c.GetStringAsync("getImgCode.aspx").Result)
+            Assert.Matches("""isOk"":false.*""errNum"":479.*""errMsg"":""没有发送验证码""", c.GetStringAsync("RequestUrl/getImgCode.aspx?sType=1").Result)
+            Assert.Matches("""errNum"":484.*""errMsg"":""没有指定操作类型", c.GetStringAsync("RequestUrl/getImgCode.aspx").Result)
         End Using
     End Sub
 

@@ -50,7 +50,7 @@ Public Class PagesTests
             If Not File.Exists(from) OrElse (code.Contains("Inherits ESBasePage") AndAlso Not File.ReadAllText(from).Contains("ESWeb10.ESWeb10." & cls & """")) Then failed.Add(cells(1) & " is not the markup of " & cls)
             For Each target As String In cells.Skip(2)
                 Dim url As New Uri(New Uri("http://site/" & cells(1)), target.Replace("~/", "/"))
-                If Not code.Contains("""" & target) AndAlso Not code.Contains("'" & target) Then failed.Add(cells(0) & " writes no " & target)
+                If Not Text.RegularExpressions.Regex.IsMatch(code, "[""'=]" & Text.RegularExpressions.Regex.Escape(target)) Then failed.Add(cells(0) & " writes no " & target)
                 If Not File.Exists(m_site.Root & url.AbsolutePath) Then failed.Add(cells(1) & ": " & target & " opens no markup")
             Next
         Next
