@@ -4,6 +4,7 @@
 <head runat="server"><title>ES</title></head>
 <body>
 <form id="form1" runat="server">
+<asp:ScriptManager ID="ScriptManager1" runat="server" />
 <asp:UpdatePanel ID="updPanel" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
 <asp:HiddenField ID="hdnFId" runat="server" />
 <uc:Uo_Pagination ID="uoPager" runat="server" />

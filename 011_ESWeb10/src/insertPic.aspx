@@ -4,7 +4,7 @@
 <body>
 <form id="Form1" runat="server">
 <input type="file" id="myFile" runat="server" />
-<asp:RequiredFieldValidator ID="RequiredFieldValidator1" runat="server" />
+<asp:RequiredFieldValidator ID="RequiredFieldValidator1" runat="server" ControlToValidate="myFile" />
 </form>
 </body>
 </html>
