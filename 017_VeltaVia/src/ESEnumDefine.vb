@@ -12,6 +12,9 @@ Public Enum CESEnum_TimeFmt
 
     DateTime = 3
 
+    ''' <summary>XlCaseBook.Xl_getV's default: a number read as a date in the default format.</summary>
+    cstYYYYMMDD = DateOrTime
+
 End Enum
 
 ''' <summary>
@@ -69,6 +72,9 @@ Public Enum CESEnum_TabStyle
     TableStyleCol = byCol
     VerticalTable = byRow
     cCEGroup = cross
+
+    ''' <summary>XlCaseBook.Xl_getFldValue2Arr_'s default: no style given (0, what an unassigned style holds).</summary>
+    cstTsNone = 0
 
 End Enum
 

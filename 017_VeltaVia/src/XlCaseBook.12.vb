@@ -325,4 +325,96 @@ Partial Class XlCaseBook
         Next
     End Sub
 
+    ''' <summary>
+    ''' 清空指定字段的栏位条码
+    ''' </summary>
+    ''' <param name="flds">字段列表(格式：表名:字段名,字段名,......;表名:字段名,字段名,......)</param>
+    ''' <remarks></remarks>
+    Private Sub ClrBarCodes(ByVal flds As String, Optional ByVal manualFill As Boolean = False, Optional ByRef rngLimit As XlRng = Nothing)
+        Dim tabDispName As String
+        Dim fldArrs() As String
+        Dim fld As XlField
+        Dim tb As XlTable
+        Dim fldCount As Integer
+
+        Dim tmpFields As String
+        Dim arrFields() As String
+        Dim bEventDisabled As Boolean = False
+
+        arrFields = Split(flds, ";")
+        Dim TabNum As Integer = UBound(arrFields)
+
+        Try
+            bEventDisabled = Me.DisableEvent()
+
+            For i As Integer = 0 To TabNum
+                ' Each ';' entry must contain ':'; otherwise indexing (1) throws.
+                tabDispName = Split(arrFields(i), ":")(0)
+                tmpFields = Split(arrFields(i), ":")(1)
+                tb = m_oXlTabs.Item(tabDispName)
+                If Not tb Is Nothing Then
+                    fldArrs = Split(tmpFields, ",")
+                    fldCount = UBound(fldArrs)
+                    tmpFields = ""
+
+                    Dim bLimitInTab As Boolean = False
+                    If manualFill Then
+                        bLimitInTab = Me.Rule_rngInDestTab_(rngLimit, tb)
+                    End If
+
+                    For n As Integer = 0 To fldCount
+
+                        ' Entries may carry a "|" suffix, such as the "name|width\height" form
+                        ' built by GetFldSize. Only the name part is used for lookup.
+                        If fldArrs(n).Contains("|") Then
+                            fldArrs(n) = Split(fldArrs(n), "|")(0)
+                        End If
+
+                        fld = tb(fldArrs(n))
+
+
+                        If Not fld Is Nothing Then
+                            ' Work on a clone so clipping never changes the field's own range.
+                            Dim rngThisField As XlRng = fld.Rng.Clone
+                            If bLimitInTab = True AndAlso rngThisField.sheetIdx = rngLimit.sheetIdx Then
+                                ' Row tables, and multi tables with headMark 1, are clipped by
+                                ' rows only. Column tables, and multi tables with headMark 2, are
+                                ' clipped by columns. Multi tables with headMark 0 are clipped in
+                                ' both directions.
+                                If tb.Style = CESEnum_TabStyle.XlTableStyle_Row OrElse (tb.Style = CESEnum_TabStyle.XlTableStyle_Multi AndAlso fld.headMark = 1) Then
+                                    If rngLimit.r2 >= rngThisField.r1 AndAlso rngLimit.r1 <= rngThisField.r2 Then
+                                        rngThisField.r1 = Max(rngLimit.r1, rngThisField.r1)
+                                        rngThisField.r2 = Min(rngLimit.r2, rngThisField.r2)
+                                    End If
+                                ElseIf tb.Style = CESEnum_TabStyle.XlTableStyle_Col OrElse (tb.Style = CESEnum_TabStyle.XlTableStyle_Multi AndAlso fld.headMark = 2) Then
+                                    If rngLimit.c2 >= rngThisField.c1 AndAlso rngLimit.c1 <= rngThisField.c2 Then
+                                        rngThisField.c1 = Max(rngLimit.c1, rngThisField.c1)
+                                        rngThisField.c2 = Min(rngLimit.c2, rngThisField.c2)
+                                    End If
+                                ElseIf tb.Style = CESEnum_TabStyle.XlTableStyle_Multi AndAlso fld.headMark = 0 Then
+                                    If rngLimit.r2 >= rngThisField.r1 AndAlso rngLimit.r1 <= rngThisField.r2 AndAlso rngLimit.c2 >= rngThisField.c1 AndAlso rngLimit.c1 <= rngThisField.c2 Then
+                                        rngThisField.r1 = Max(rngLimit.r1, rngThisField.r1)
+                                        rngThisField.r2 = Min(rngLimit.r2, rngThisField.r2)
+                                        rngThisField.c1 = Max(rngLimit.c1, rngThisField.c1)
+                                        rngThisField.c2 = Min(rngLimit.c2, rngThisField.c2)
+                                    End If
+                                End If
+                            End If
+                            m_oOperator.ClearRngVal(rngThisField.sheetIdx, rngThisField.r1, rngThisField.r2, rngThisField.c1, rngThisField.c2)
+                        End If
+                    Next
+                End If
+            Next
+
+
+        Catch ex As Exception
+        Finally
+            ' Events are re-enabled only if this call was the one that disabled them, so an outer
+            ' caller's state is kept.
+            If bEventDisabled = True Then
+                Me.EnableEvent()
+            End If
+        End Try
+
+    End Sub
 End Class

@@ -183,4 +183,167 @@ Partial Friend Class XlCaseBook : Inherits XlBook
 
 #End Region
 
+Private Sub Rule_ApplyU(ByVal upd As cRuleBase, ByVal fst As Boolean, ByRef openIds As String, ByRef reSaveRcIds As String)
+
+    Dim rs As cRules
+    Dim xmlSubst_ As String
+    Dim innerBkPath As String
+    If fst Then
+        Dim sNotExistPics As String = ""
+        If Not PreSave_NotExistPics(sNotExistPics) Then '是否有不存在的图片
+            Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
+        End If
+        If Not String.IsNullOrEmpty(sNotExistPics) Then
+            If ErrorControl.EchoMsg(ResourceControl.LoadResString("R28629", "表单中含有不存在的图片，是否删除？"), MessageBoxButtons.YesNo).Equals(DialogResult.Yes) Then
+                If Not PreSave_RemoveNotExistPics(sNotExistPics) Then '删除
+                    Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
+                End If
+            Else
+                ' Declining the deletion skips the whole rule without an error, so no update rule
+                ' runs and no ids are returned.
+                Exit Sub
+            End If
+        End If
+
+
+        If Not PreSave_GetPics() Then '获取图片
+            Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
+        End If
+        If Not PreSave_GetLinks() Then '获取链接
+            Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
+        End If
+        If Not PreSave_getFormat() Then '从Excel读取格式（有资源）
+            Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
+        End If
+    End If
+
+    rs = New cRules
+    rs.Add(upd.RuleId, upd, 0)
+
+    '变量替换
+    xmlSubst_ = m_oRuleAgent.GetRepVarInRules(rs, Enum_DataIn.XlDialog) '查找所有替换量
+
+
+    If Not String.IsNullOrEmpty(upd.ExecCondSpec) Then
+        Dim sXmlSPecSubst_ As String = ""
+        sXmlSPecSubst_ = m_oRuleAgent.getRepVar(upd.ExecCondSpec)
+        '将提醒回写放到一个节点
+        Dim xDoc2 As XmlDocument = New XmlDocument
+        Dim xeRetNode As XmlElement
+
+        ' The two fragments have no common root of their own, so they are wrapped to load as one
+        ' document.
+        xDoc2.LoadXml(String.Format("<root>{0}{1}</root>", xmlSubst_, sXmlSPecSubst_))
+        xeRetNode = xDoc2.CreateElement("rtts")
+        Dim sItemId As String
+        Dim sNodeFilter As String
+        ' Merges the two fragments by t id: the first t with an id is moved into rtts, and later
+        ' ones only add new fid values and f children whose id is not yet there, e.g. fid "1,2"
+        ' plus "2,3" gives "1,2,3".
+        For Each n As XmlElement In xDoc2.SelectNodes("//t")
+            sItemId = n.GetAttribute("id")
+
+            sNodeFilter = String.Format("./t[@id='{0}']", sItemId)
+            Dim xeNote As XmlElement = xeRetNode.SelectSingleNode(sNodeFilter)
+
+            If xeNote Is Nothing Then
+                xeRetNode.AppendChild(n)
+            Else
+                If Not String.IsNullOrEmpty(n.GetAttribute("fid")) Then
+                    Dim fNotes As List(Of String) = New List(Of String)
+
+                    Dim sfid As String
+                    sfid = xeNote.GetAttribute("fid")
+                    If sfid IsNot Nothing Then fNotes.AddRange(sfid.Split(","))
+
+                    sfid = n.GetAttribute("fid")
+                    If sfid IsNot Nothing Then
+                        For Each newN As String In sfid.Split(",")
+                            If Not fNotes.Contains(newN) Then
+                                fNotes.Add(newN)
+                            End If
+                        Next
+                    End If
+                    xeNote.SetAttribute("fid", String.Join(",", fNotes))
+                End If
+
+                For Each xeNewFld As XmlElement In n.SelectNodes("./f")
+                    sItemId = xeNewFld.GetAttribute("id")
+                    Dim xeFld As XmlElement = xeNote.SelectSingleNode(String.Format("./f[@id='{0}']", sItemId))
+                    If xeFld Is Nothing Then
+                        xeNote.AppendChild(xeNewFld)
+                    End If
+                Next
+
+            End If
+        Next
+        ' Only in this branch is the merged rtts element used; without ExecCondSpec the raw
+        ' substitution XML goes on unchanged.
+        xmlSubst_ = xeRetNode.OuterXml
+    End If
+    Rule_GetRepVar(xmlSubst_, 0, False, Nothing, False)
+    innerBkPath = ""
+
+#Region "发送邮件"
+
+    If upd.RuleType = Enum_RuleType.TiggerInsDt Then '插入明细表-发送邮件
+        Dim bkName As String
+        Dim lDotI As Integer
+        Dim bkExtName As String
+        bkName = SaveCaseLocal()
+        Dim insDt As cRuleInsDT
+        insDt = m_oRuleMail.Item(upd.RuleId)
+
+        lDotI = InStrRev(bkName, ".")
+        bkExtName = Mid(bkName, lDotI)
+        Dim sKKWkDir As String = DBHelper.GetKKWkDir(g_newConnState, Me.m_sKk)
+        innerBkPath = sKKWkDir & "\" & insDt.RuleName & bkExtName
+        ' File.Copy without overwrite throws if the target exists, so an earlier copy for this
+        ' rule name is removed first.
+        If IO.File.Exists(innerBkPath) Then IO.File.Delete(innerBkPath)
+        System.IO.File.Copy(bkName, innerBkPath)
+
+        If insDt.AttForm Then '标识是否将明细表作为邮件正文
+            ' With AttShowRtfIds set, the copied book is opened to clear the ranges not to be
+            ' sent. Otherwise the copy is overwritten with the stored record file. A PDF is made
+            ' only when no Spire bind key is set.
+            If insDt.AttShowRtfIds <> "" Then '更新需要展示的图片数据
+                m_oOperator.openBook(sKKWkDir, innerBkPath, CESEnum_BookType.BkCase)
+                ClearRngValNotSend(insDt.AttShowRtfIds)
+                m_oOperator.saveBook(sKKWkDir, innerBkPath, "", "", False, FileFormat)
+                If insDt.AttPdf AndAlso SpireHelper.SpireHelper.HasBindKey = False Then
+                    m_oOperator.SavePdf(innerBkPath)
+                End If
+                m_oOperator.CloseBook(True, False, "")
+            Else
+                Dim sf As ESCasePic = New ESCasePic
+                sf.Connect(modESXlMain.g_newConnState, "", "")
+                sf.SaveRcFile_(RtId, RcId, innerBkPath)
+                If insDt.AttPdf AndAlso SpireHelper.SpireHelper.HasBindKey = False Then '生成PDF
+                    m_oOperator.openBook(sKKWkDir, innerBkPath, CESEnum_BookType.BkCase)
+                    m_oOperator.SavePdf(innerBkPath)
+                    m_oOperator.CloseBook(True, False, "")
+                End If
+            End If
+        End If
+        ' Only the temporary local save is removed; innerBkPath stays and is passed to ExecURules.
+        ' For other rule types it remains "".
+        IO.File.Delete(bkName)
+    End If
+
+#End Region
+
+    Dim sReSaveRcIds As String = ""
+    Dim openId_ As String = ""
+    Dim sReportIds As String = ""
+    If Not g_oEMnew.ExecURules(rs, RtId, RcId, openId_, sReportIds, sReSaveRcIds, KK, WftId, WftName, innerBkPath) Then _
+        Err.Raise(g_oEMnew.ErrNumber, , g_oEMnew.ErrDescription)
+
+    ' openIds and reSaveRcIds accumulate across calls, so a caller applying several rules gets the
+    ' combined lists.
+    PubFunc.AppItemToList(openId_, openIds, ",", False)
+    PubFunc.AppItemToList(sReSaveRcIds, reSaveRcIds, ",", False)
+    DownWordFile(sReportIds)
+
+End Sub
 End Class

@@ -585,4 +585,5 @@ L2:
         oRng = Nothing
     End Sub
 
+
 End Class

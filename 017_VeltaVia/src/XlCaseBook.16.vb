@@ -320,4 +320,271 @@ Partial Friend Class XlCaseBook
         ' lists first.
         If Not m_bQryOnly Then SetWorkSectionPromptStyle_(lockFlds.Replace(g_cs0, ""), g_oHome.WorkSectionPromptStyle, clearFlds.Replace(g_cs0, ""))
     End Sub
+    '用于单纯的设置签章数据,不生效、不触发规则
+    Public Function SetSignContent(ByVal RtfId As Integer, ByVal RtId As String, ByVal RttId As Integer,
+                                   ByVal SignId As Integer) As Boolean
+        ' The current sheet values are stored in the local database before the sign record is set.
+        Xl_2_localDb(False, False)
+
+        If m_oSignRcs Is Nothing Then
+            m_oSignRcs = New ESSignRcInfos
+        End If
+
+        Dim oSignRc As ESSignRcInfo
+        Dim prtfids As String
+        prtfids = m_oActF.m_oFldStdList(0).FldSign.BindRtfIds '获取该对象的绑定rtfId串
+        oSignRc = New ESSignRcInfo
+        oSignRc.RtfId = RtfId
+        oSignRc.RtId = RtId
+        oSignRc.RttId = RttId
+        oSignRc.SignId = SignId
+        oSignRc.changed = True
+
+        ' Any earlier record for this field is replaced, and changed=True marks it for saving.
+        If m_oSignRcs.ContainsKey("F" & oSignRc.RtfId.ToString) Then
+            m_oSignRcs.Remove("F" & oSignRc.RtfId.ToString)
+        End If
+        m_oSignRcs.Add("F" & oSignRc.RtfId.ToString, oSignRc, 0)
+    End Function
+
+    '绑定字段要重新验证
+    Private Function ValidSign_(ByVal rtfId As String) As Boolean
+        Dim sCurValue As String = ""
+        Dim oRtField As ESRtField
+
+        oRtField = New ESRtField
+
+        ' Records are loaded once per case on first need and reused afterwards.
+        If m_oSignRcs Is Nothing Then
+            Dim [oR] As ESSignRcRepo
+            [oR] = New ESSignRcRepo
+            Call [oR].Connect(g_newConnState, "", "")
+            m_oSignRcs = [oR].GetListByRcId(RcId)
+        End If
+
+        Dim oSignRc As ESSignRcInfo
+        ' rtfId is the record key, "F" followed by the field id, not a bare number.
+        oSignRc = m_oSignRcs.Item(rtfId)
+        If oSignRc Is Nothing Then Return False
+
+        If oSignRc.BindRtfIds <> "" Then
+            '如果是绑定关系则比对其绑定字段
+            sCurValue = g_oEMnew.GetSignFldsValues(KK, RtId, oSignRc.BindRtfIds)
+        ElseIf oSignRc.ProtectContent <> "" Then
+            '如果绑定字段的值被删除、改动过则清除该印章图片
+            oRtField = m_oTabs.Item("T" & oSignRc.RttId.ToString).Fields.Item("F" & oSignRc.RtfId.ToString)
+            sCurValue = g_oEMnew.GetSignFldsValues(KK, RtId, oRtField.FldStdList(0).FldSign.BindRtfIds)
+        End If
+
+        ' On a mismatch the stamp picture is deleted from the local database and False is
+        ' returned.
+        If sCurValue = oSignRc.ProtectContent Then
+            ValidSign_ = True
+        Else
+            g_oEMnew.DeletePicFromLocalDB(m_sKk, oSignRc.RtId, oSignRc.RttId, oSignRc.RtfId, LoadResString("R28630", "签名已失效"))
+        End If
+    End Function
+
+    Private Function GetBarcode(ByVal stdId As Integer,
+                                ByRef hBarcodes As Dictionary(Of String, ESStd2dBarCode)) As ESStd2dBarCode
+        Dim [oR] As ESStd2dBarCodeRepo = New ESStd2dBarCodeRepo
+        Dim isNeedSearch As Boolean
+        ' Without a cache every call queries the repository; with one, each stdId is fetched once.
+        If hBarcodes Is Nothing Then
+            isNeedSearch = True
+        Else
+            isNeedSearch = Not hBarcodes.ContainsKey(stdId)
+        End If
+
+        If isNeedSearch Then
+            Dim res = New ESStd2dBarCode
+
+            Call [oR].Connect(g_newConnState, "", "")
+
+            res = [oR].GetOne(stdId)
+            ' A missing record raises the repository error rather than returning Nothing.
+            If res Is Nothing Then
+                Err.Raise([oR].ErrNumber, , [oR].ErrDescription)
+            End If
+
+            If hBarcodes IsNot Nothing Then
+                hBarcodes.Add(stdId, res)
+            End If
+
+            Return res
+        Else
+            Return hBarcodes.Item(stdId)
+        End If
+    End Function
+
+    Private Function DecodeBarcode(ByVal path As String, ByVal lr As Integer, ByVal lc As Integer, ByRef oFld As XlField,
+                                   Optional ByRef hBarcodes As Dictionary(Of String, ESStd2dBarCode) = Nothing,
+                                   Optional ByRef hTabs As Dictionary(Of String, String) = Nothing,
+                                   Optional ByRef tabs As String = "",
+                                   Optional ByRef hBarcodeTabs As Dictionary(Of String, String) = Nothing,
+                                   Optional ByRef barcodeTabs As String = "",
+                                   Optional ByVal result As String = "") As Boolean
+        ' Below feature level 2 nothing is decoded, yet True is returned so callers carry on as if
+        ' decoding succeeded.
+        If g_newConnState.loginInfo.feature < 2 Then
+            Return True
+        End If
+        Dim oldProtect = False
+        Try
+            Dim tmp() As String
+            Dim oT As XlTable
+            Dim i As Integer
+            Dim barcodeRes As String, iR As Integer, iC As Integer
+
+            ' Cells may be protected; the previous state is restored in Finally only if the book
+            ' was protected before.
+            oldProtect = UnProtectBook(False)
+
+            ' A result passed in skips reading the image file.
+            If Len(result) > 0 Then
+                barcodeRes = result
+            Else
+                Dim helper = New BarcodeHelper
+                barcodeRes = helper.DecodeFile(path)
+            End If
+            If Len(barcodeRes) = 0 Then
+                Return False
+            End If
+
+            Dim barcode = GetBarcode(oFld.m_oFldStdList.Item(0).StdId, hBarcodes)
+
+            tmp = Split(barcodeRes, barcode.SplitChars)
+            Dim bindFldsCount = oFld.m_oFldIdBinds.Count
+
+            Dim tmpLength = CType(UBound(tmp) + 1, Integer)
+            If bindFldsCount = 0 Then
+                Return False
+            End If
+            For i = 0 To bindFldsCount - 1
+                Dim oFldTemp = m_oXlTabs.GetFld(oFld.m_oFldIdBinds.Item(i).BindRtfId)
+
+                If oFldTemp Is Nothing Then Continue For
+
+                oT = oFldTemp.Parent
+                ' Vertical fields have one fixed cell. Horizontal fields take the picture's row,
+                ' check tables take the picture's column, and other tables decide by headMark.
+                If oT.Style = CESEnum_TabStyle.TABSTYLE_VERT Then
+                    iR = oFldTemp.Rng.r1
+                    iC = oFldTemp.Rng.c1
+                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ Then
+                    iR = lr
+                    iC = oFldTemp.Rng.c1
+                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
+                    iR = oFldTemp.Rng.r1
+                    iC = lc
+                Else
+                    If oFldTemp.headMark = 1 Then
+                        iR = lr
+                        iC = oFldTemp.Rng.c1
+                    ElseIf oFldTemp.headMark = 2 Then
+                        iR = oFldTemp.Rng.r1
+                        iC = lc
+                    Else
+                        ' An unknown layout aborts with False, but values already written to
+                        ' earlier bound fields stay on the sheet.
+                        Return False
+                    End If
+                End If
+
+                ' When the decoded text has fewer parts than there are bound fields, the remaining
+                ' bound fields are cleared. For example, two parts and three bindings leave the
+                ' third field empty.
+                If i + 1 > tmpLength Then
+                    m_oOperator.setRngVal_1("", oFldTemp.sheetId, iR, iC, oFldTemp.BaseType,
+                                            False, False, False, False, False)
+                Else
+                    m_oOperator.setRngVal_1(tmp(i), oFldTemp.sheetId, iR, iC, oFldTemp.BaseType,
+                                            False, False, False, False, False)
+                End If
+
+                Call GetTriggerObjs(oT.LocalName, oFldTemp, hTabs, tabs, hBarcodeTabs, barcodeTabs, "")
+            Next
+            Return True
+
+        Catch ex As Exception
+            Call EchoError(-1, ex.Message, "decodeBarcode", True, 0)
+
+        Finally
+            If oldProtect Then
+                Call ProtectBook(0)
+            End If
+        End Try
+        Return False
+    End Function
+
+    Private Function CheckDecodeFld(ByRef oFld As XlField) As Boolean
+        ' Only 2D barcode fields whose first standard uses auto-numbering are decoded.
+        Return oFld.is2dBarcode AndAlso oFld.m_oFldStdList.Count > 0 AndAlso oFld.m_oFldStdList.Item(0).UseTypeOf2dBarcode = CesEnum_UseTypeOf2dBarcode.UseTypeOf2dBarcode_AutoNumber
+    End Function
+
+    ''' <summary>
+    ''' 将传入多个文件路径整理为一个对待插入的路径集合，然后处理之。
+    ''' </summary>
+    ''' <param name="path">路径</param>
+    ''' <param name="picOrLink">可能期望的插入图片或链接的类型</param>
+    Friend Sub AddPictureOrLink(ByVal path As String, ByVal picOrLink As CESEnum_PicOrLink, ByVal fileSizeLimit As String,
+                                ByVal autoCompress As Boolean)
+        Dim res() As String = path.Split("|")
+        Dim length = res.Length
+        ' A single file, or a multi-value field, takes the whole string in one call at the active
+        ' cell.
+        If length = 1 OrElse m_oActF.IsMulti() Then
+            If picOrLink = CESEnum_PicOrLink.PICORLINK_Pic Then
+                AddPicture(path, 0, 0, 0, fileSizeLimit, autoCompress)
+            Else
+                AddLink(path, 0, 0, 0, fileSizeLimit, "")
+            End If
+        Else
+            Dim sheetId = m_oOperator.activeSheetId
+            Dim beginRow = m_oOperator.activeRow
+            Dim beginCol = m_oOperator.activeColumn
+            Dim oT = ActT
+            ' For other table styles no file is added.
+            If oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ OrElse oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
+                Dim row1 = oT.Rng.r1
+                Dim row2 = oT.Rng.r2
+                Dim col1 = oT.Rng.c1
+                Dim col2 = oT.Rng.c2
+                ' cellCount is the number of cells from the active cell to the table end. For
+                ' example, rows 3 to 10 with the active row at 8 give 3 cells, so 5 files need 2
+                ' inserted rows.
+                Dim cellCount As Integer
+                If oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ Then
+                    cellCount = row2 - beginRow + 1
+                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
+                    cellCount = col2 - beginCol + 1
+                End If
+                If cellCount < length Then
+                    ' If the table cannot extend, files beyond the last cell are dropped by the
+                    ' loop below.
+                    If oT.ExtDownward OrElse oT.ExtRightward Then
+                        InsertRow(oT.Style, sheetId, If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginRow, beginCol),
+                                  length - cellCount, oT, 0, False, False, False, False)
+                        cellCount = length
+                    End If
+                End If
+                For i As Integer = 0 To res.Length - 1
+                    If i >= cellCount Then
+                        Exit For
+                    End If
+                    If picOrLink = CESEnum_PicOrLink.PICORLINK_Pic Then
+                        AddPicture(res(i), sheetId,
+                                   If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginRow + i, beginRow),
+                                   If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginCol, beginCol + i),
+                                   fileSizeLimit, autoCompress)
+                    Else
+                        AddLink(res(i), sheetId,
+                                If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginRow + i, beginRow),
+                                If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginCol, beginCol + i),
+                                fileSizeLimit, "")
+                    End If
+                Next
+            End If
+        End If
+    End Sub
 End Class

@@ -205,4 +205,209 @@ Partial Class XlCaseBook
         End Try
     End Function
 
+    Friend Function GetFilePath(ByVal kk As String, ByVal fId As Integer, ByVal r As Integer, ByVal c As Integer, _
+                                ByVal type As CESEnum_PicOrLink) As String
+        Dim es2 As CLDBCommon.cESParams
+        Dim temp = ""
+        ' Only these two fixed table names are ever joined into the SQL.
+        Dim fileTable As String = IIf(type = CESEnum_PicOrLink.ESCASEPICORLINK_PIC,
+                 "case_pic", "case_link")
+        Dim sqlStr As String = "select no,path,fromNo from " & fileTable & " where kk=? and rtfId=? and r = ? and c = ?"
+        es2 = New CLDBCommon.cESParams
+        es2.SetText(0, "kk", kk)
+        es2.SetInt(1, "rtfId", fId)
+        es2.SetInt(2, "r", r)
+        es2.SetInt(3, "c", c)
+        Dim rs2 = m_oDbaLocal.ExecQuery(sqlStr, es2)
+        Using (rs2)
+            If Not (rs2.eof) Then
+                ' A stored local path wins. Only an empty path leads to a download.
+                temp = rs2(1) '先看是否已有本地路径.
+                If temp = "" Then
+                    ' fromNo is preferred over no when choosing the attachment to fetch.
+                    Dim strNo As String = rs2(2, "")
+                    If String.IsNullOrEmpty(strNo) Then
+                        strNo = rs2(0)
+                    End If
+                    '到附件库下载文件
+                    Dim esFile As New ESCasePic
+                    esFile.Connect(g_newConnState)
+                    If type = CESEnum_PicOrLink.ESCASEPICORLINK_PIC Then
+                        Dim dictPaths = esFile.GetPicsToLocal(strNo, DBHelper.GetKKWkDir(g_newConnState, ""))
+                        ' If the download result lacks this number, the function returns "".
+                        If dictPaths.ContainsKey(strNo) Then
+                            temp = dictPaths(strNo)
+                        End If
+                    Else
+                        Dim dictPaths = esFile.GetLinksToLocal(strNo, DBHelper.GetKKWkDir(g_newConnState, ""))
+                        If dictPaths.ContainsKey(strNo) Then
+                            temp = dictPaths(strNo)
+                        End If
+                    End If
+                End If
+            End If
+        End Using
+        Return temp
+    End Function
+
+    Private Sub AddFileWatch(ByVal fld As XlField, ByVal path As String)
+        If String.IsNullOrEmpty(path) Then Exit Sub
+        If fld.PropBinds Is Nothing OrElse fld.PropBinds.Count = 0 Then Exit Sub
+        Dim hasEvent = False
+        For Each b As ESRtFldPropBind In fld.PropBinds
+            ' A watcher is created only when a bound property depends on the file's bytes: MD5,
+            ' content or size.
+            If b.Type = FldPropType.FIELDPROP_MD5 OrElse b.Type = FldPropType.FIELDPROP_CONTENT _
+                OrElse b.Type = FldPropType.FIELDPROP_SIZE Then
+                hasEvent = True
+                Exit For
+            End If
+        Next
+        If Not hasEvent Then Exit Sub
+        ' The watcher covers only this one file name in its directory and only the Changed event.
+        ' A rename or delete is not reported here.
+        Dim fileWatch As New System.IO.FileSystemWatcher(System.IO.Path.GetDirectoryName(path), System.IO.Path.GetFileName(path))
+        ' FileSystemWatcher raises Changed on a worker thread, not the UI thread. RaiseFileChange
+        ' and FileChange therefore run off the UI thread.
+        AddHandler fileWatch.Changed, Sub(sender As Object, e As System.IO.FileSystemEventArgs) RaiseFileChange(fld, e.FullPath)
+        fileWatch.EnableRaisingEvents = True
+    End Sub
+    ''' <summary>
+    ''' 参数改变时，触发script
+    ''' </summary>
+    Private Sub RaiseFileChange(ByVal fld As XlField, ByVal path As String)
+        Dim es2 As CLDBCommon.cESParams
+        Dim col, row As Integer
+        Dim fileTable As String = IIf(fld.BaseType = CESEnum_BaseType.ESTypeLink,
+                 "case_link", "case_pic")
+        ' Rows match only when the stored path string equals the watcher's full path exactly.
+        Dim sqlStr As String = "select r,c  from  " & fileTable & " where kk=? and rtfId=? and path=? "
+        es2 = New CLDBCommon.cESParams
+        es2.SetText(0, "kk", m_sKk)
+        es2.SetInt(1, "rtfId", fld.fldId)
+        es2.SetText(2, "path", path)
+        Dim rs2 = m_oDbaLocal.ExecQuery(sqlStr, es2)
+        Using rs2
+            Do While Not rs2.eof
+                row = rs2(0)
+                col = rs2(1)
+                ' The sheet comes from the field, not from the sh stored in the row.
+                Me.FileChange(fld, fld.sheetId, row, col, path, "")
+                rs2.MoveNext()
+            Loop
+        End Using
+    End Sub
+    ''' <summary>
+    ''' 获取一个文件的MD5值
+    ''' </summary>
+    ''' <param name="isMulti">是文件集合。文件集合如果zip，可以传true</param>
+    Public Function ComputeMd5(ByVal path As String, Optional ByVal isMulti As Boolean = False) As String
+        If String.IsNullOrEmpty(path) Then Return ""
+        ' Static, so one MD5 instance is created once and reused by every call.
+        Static md5Val As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
+        Dim b As Byte()
+        ' For an archive, the bytes of every file entry are joined in entry order and hashed as
+        ' one stream. Directories are skipped. The same files in a different order give a
+        ' different hash.
+        If isMulti Then
+            '个别的xls，加载zip.getInputStream就会 假死。所以改用ms处理
+            Dim zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(path)
+            Dim ms As New System.IO.MemoryStream
+            For Each z As ICSharpCode.SharpZipLib.Zip.ZipEntry In zf
+                If z.IsFile Then
+                    ' VB sizes arrays by upper bound, so this buffer holds 12041 bytes.
+                    Dim buf(12040) As Byte
+                    Dim s = zf.GetInputStream(z)
+                    Dim size As Integer = s.Read(buf, 0, buf.Length)
+                    While (size > 0)
+                        ms.Write(buf, 0, size)
+                        size = s.Read(buf, 0, buf.Length)
+                    End While
+                    s.Close()
+                End If
+            Next
+            ' An archive with no file entries still gives the MD5 of zero bytes, unlike a
+            ' zero-length plain file.
+            ms.Position = 0
+            b = md5Val.ComputeHash(ms)
+            ms.Close()
+        Else
+            Using fs As New System.IO.FileStream(path, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
+                ' An empty file returns "", not the MD5 of zero bytes, so it compares equal to "no
+                ' path".
+                If fs.Length = 0 Then
+                    Return ""
+                End If
+                b = md5Val.ComputeHash(fs)
+                fs.Close()
+            End Using
+        End If
+
+        Dim sb As New System.Text.StringBuilder()
+        For Each bItem As Byte In b
+            ' "x2" gives lowercase hex, 2 characters per byte, so 16 bytes give a 32-character
+            ' string.
+            sb.Append(bItem.ToString("x2"))
+        Next
+        Return sb.ToString()
+    End Function
+    Private Sub FileDelete(ByVal fld As XlField, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer)
+        Dim fSh, fr, fc As Integer
+        Dim fld1 As XlField
+        Dim stackPotValue As Object
+        Dim rc As XlRng
+        Dim s1, s2 As String
+        Dim v2 As Object
+        If fld.PropBinds Is Nothing OrElse fld.PropBinds.Count = 0 Then
+            Exit Sub
+        End If
+        Dim dictBrcdVals As New Dictionary(Of String, String)
+        Dim dictVals As New Dictionary(Of String, String)
+
+        s1 = ""
+        s2 = ""
+        For Each b As ESRtFldPropBind In fld.PropBinds
+            ' Only the first table containing the bound field is cleared, because of the Exit For
+            ' below.
+            For i As Integer = 1 To m_oXlTabs.Count
+
+                Dim fTa As XlTable = m_oXlTabs.Item(i)
+                fld1 = fTa.Item("F" & b.BindRtfId)
+                If fld1 Is Nothing Then
+                    Continue For
+                End If
+                v2 = ""
+                fSh = fld1.sheetId
+                ' Row tables take the row from the deleted cell, and column tables take the
+                ' column. Otherwise the field's own first cell is used.
+                fr = IIf(fTa.Style = CESEnum_TabStyle.CESRowTab, r, fld1.Rng.r1)
+                fc = IIf(fTa.Style = CESEnum_TabStyle.CESColTab, c, fld1.Rng.c1)
+                stackPotValue = g_oOperator.getValue2(fSh, fr, fc)
+                ' A numeric content value is read as an OLE date before comparing: 45000 becomes a
+                ' date.
+                If b.Type = FldPropType.FIELDPROP_CONTENT AndAlso IsNumeric(stackPotValue) Then
+                    stackPotValue = Date.FromOADate(stackPotValue)
+                End If
+                If Not stackPotValue Is Nothing Then
+                    ' A cell that is already empty is left alone and raises no trigger.
+                    If CStr(stackPotValue) = CStr(v2) Then
+                        Exit For
+                    End If
+                End If
+                g_oOperator.setValue2(fSh, fr, fc, v2)
+                GetTriggerObjs(fTa.LocalName, fld1, dictBrcdVals, s1, dictVals, s2, "")
+                Exit For
+            Next
+        Next
+        ' Triggers fire for the single deleted cell.
+        rc = New XlRng
+        With rc
+            .sheetIdx = sh
+            .r1 = r
+            .r2 = r
+            .c1 = c
+            .c2 = c
+        End With
+        CreTriggerObjs(dictBrcdVals, s1, dictVals, s2, True, rc, True)
+    End Sub
 End Class

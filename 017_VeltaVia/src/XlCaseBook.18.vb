@@ -378,4 +378,87 @@ Partial Friend Class XlCaseBook
         End Try
     End Function
 
+  Private Const cstBase64Desc_NeedCompute As String = "Base64Code_NeedCompute"
+
+  Private Sub FileChange(ByVal fld As XlField, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByVal path As String, ByVal disp As String)
+    ' With no property bindings there is nothing to sync.
+    If fld.PropBinds Is Nothing OrElse fld.PropBinds.Count = 0 Then Exit Sub
+    Dim oTrgFlds As New Dictionary(Of String, String)
+    Dim oTrgTabs As New Dictionary(Of String, String)
+    Dim sTrgFlds As String = ""
+    Dim sbTrgTabStyle As String = ""
+
+    Dim objValue As Object
+    Dim shTrg As Integer, rTrg As Integer, cTrg As Integer
+    Dim fldTrg As XlField
+    Dim Value As Object
+    Dim oRng As XlRng
+    Dim xlTabE As XlTable
+    For Each oFldBind As ESRtFldPropBind In fld.PropBinds
+      If oFldBind.Type = FldPropType.Extension Then
+        Value = IO.Path.GetExtension(path)
+      ElseIf oFldBind.Type = FldPropType.FileName Then
+        Value = IO.Path.GetFileName(path)
+        ' The prefix "L<digits>_" is stripped only when something follows it; a name that is only
+        ' "L12_.pdf" keeps it, while "L12_report.pdf" becomes "report.pdf".
+        If Not Text.RegularExpressions.Regex.IsMatch(IO.Path.GetFileNameWithoutExtension(Value), "^L\d+_$") Then
+          Value = Regex.Replace(Value, "^L\d+_", "")
+        End If
+        ' A display name that is empty or equal to the stripped file name falls back to the file
+        ' name; either way the extension is dropped, so "report.pdf" gives "report".
+        Value = IIf(String.IsNullOrEmpty(disp) OrElse disp = Value, IO.Path.GetFileNameWithoutExtension(Value), IO.Path.GetFileNameWithoutExtension(disp))
+      ElseIf oFldBind.Type = FldPropType.Size Then
+        Dim oFileInfo As New IO.FileInfo(path)
+        Value = oFileInfo.Length
+      ElseIf oFldBind.Type = FldPropType.Time Then
+        Dim oFileInfo As New IO.FileInfo(path)
+        Value = oFileInfo.LastWriteTime
+      ElseIf oFldBind.Type = FldPropType.Md5 Then
+        Value = ComputeMd5(path, fld.IsMulti)
+      ElseIf oFldBind.Type = FldPropType.base64Desc Then
+        ' A marker string is written instead of a computed value.
+        Value = cstBase64Desc_NeedCompute
+      End If
+      For jj As Integer = 1 To m_oXlTabs.Count
+        xlTabE = m_oXlTabs.Item(jj)
+        fldTrg = xlTabE.Item("F" & oFldBind.BindRtfId)
+        If fldTrg Is Nothing Then Continue For
+        shTrg = fldTrg.sheetId
+        ' Column-style tables take the target row from the changed cell, and row-style tables take
+        ' the target column; other styles use the target field's own first cell.
+        rTrg = IIf(xlTabE.Style = CESEnum_TabStyle.TabStyle_Col, r, fldTrg.Rng.r1)
+        cTrg = IIf(xlTabE.Style = CESEnum_TabStyle.TabStyle_Row, c, fldTrg.Rng.c1)
+        objValue = g_oOperator.getValue2(shTrg, rTrg, cTrg)
+        If oFldBind.Type = FldPropType.Time Then
+          ' Excel returns dates as OLE Automation numbers, so the cell is converted before the
+          ' text comparison; otherwise an unchanged time would always look different and be
+          ' rewritten.
+          If IsNumeric(objValue) Then
+            objValue = DateTime.FromOADate(objValue)
+          End If
+        End If
+        If Not objValue Is Nothing Then
+          ' An unchanged value ends the table search with no write and no trigger for this
+          ' binding.
+          If (CStr(objValue) = CStr(Value)) Then Exit For
+        End If
+        g_oOperator.setValue2(shTrg, rTrg, cTrg, Value)
+
+        ''将目标对象，放到局部变量中，在Changed事件结束处理中，要进行同步处理
+        GetTriggerObjs(xlTabE.LocalName, fldTrg, oTrgFlds, sTrgFlds, oTrgTabs, sbTrgTabStyle, "")
+        ' Only the first table holding the target field is written.
+        Exit For
+      Next
+    Next
+    ' Triggers are raised for the single source cell that changed.
+    oRng = New XlRng
+    With oRng
+      .sheetIdx = sh
+      .r1 = r
+      .r2 = r
+      .c1 = c
+      .c2 = c
+    End With
+    CreTriggerObjs(oTrgFlds, sTrgFlds, oTrgTabs, sbTrgTabStyle, True, oRng, True)
+  End Sub
 End Class

@@ -254,4 +254,63 @@ errH:
         ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, "XlCaseBook.GetLinkPath", True)
         Resume errHExit
     End Function
+    Private Sub MakeUpdStackPicsForShareDoc(ByVal updStackPicNames As String)
+        Dim params As New cESParams
+        DBHelper.SetCol(params, "kk", m_sKk, ESDataTypes.esString, False, Nothing, False, -1)
+
+        ' Several comma-separated names become an IN list with single quotes doubled, so "a,b'c"
+        ' gives "('a','b''c')". A single name uses plain equality.
+        If updStackPicNames.Contains(",") Then
+            DBHelper.SetCol(params, "name", "('" + updStackPicNames.Replace("'", "''").Replace(",", "','") + "')", ESDataTypes.esString, False, " in ", True, -1)
+        Else
+            DBHelper.SetCol(params, "name", updStackPicNames, ESDataTypes.esString, False, Nothing, False, -1)
+        End If
+
+        Dim rs As IESRecordset = m_oDbaLocal.SelectTable("case_pic", "no,rtfId,sh,r,c", params, Nothing, Nothing, Nothing, Nothing)
+        Dim rng As New XlRng
+        Using rs
+            While Not rs.eof
+                rng = New XlRng
+                rng.SetRng(rs.fieldsInt("r", 1), rs.fieldsInt("c", 1), -1, -1, rs.fieldsInt("sh", 1))
+                Dim val(0, 0) As Object
+                val(0, 0) = rs.fieldsText("no", "")
+
+                ' 把它加到m_oUpdStack中
+                m_oUpdStack.Add(New tUpdInfo() With _
+                    {.Rng = rng, .Bt = CESEnum_BaseType.vt_wfPicBk, _
+                     .Val = val, .fId = rs.fieldsInt("rtfId", 0), _
+                     .Lock = LockSyncData OrElse g_oOperator.GetCellLock(rng.sheetIdx, rng.r1, rng.c1)})
+                rs.MoveNext()
+            End While
+
+        End Using
+    End Sub
+
+    Private Sub MakeUpdStackLinksForShareDoc(ByVal updStackLinkNames As String)
+        Dim params As New cESParams
+        DBHelper.SetCol(params, "kk", m_sKk, ESDataTypes.esString, False, Nothing, False, -1)
+        ' Links always use an IN list, even for one name. The compared key is rtfId_Rn_Cn, for
+        ' example "12_3_4".
+        Dim tmp As String = "('" + updStackLinkNames.Replace("'", "''").Replace(",", "','") + "')"
+        DBHelper.SetCol(params, "[rtfId]||'_'||[Rn]||'_'||[Cn]", tmp, ESDataTypes.esString, False, " in ", True, -1)
+
+        Dim rs As IESRecordset = m_oDbaLocal.SelectTable("case_link", "no,rtfId,sh,r,c", params, Nothing, Nothing, Nothing, Nothing)
+        Dim rng As New XlRng
+        Using rs
+            While Not rs.eof
+                rng = New XlRng
+                rng.SetRng(rs.fieldsInt("r", 1), rs.fieldsInt("c", 1), -1, -1, rs.fieldsInt("sh", 1))
+                Dim val(0, 0) As Object
+                val(0, 0) = rs.fieldsText("no", "")
+
+                ' 把它加到m_oUpdStack中
+                m_oUpdStack.Add(New tUpdInfo() With _
+                    {.Rng = rng, .Bt = CESEnum_BaseType.vt_wfLinkBk, _
+                     .Val = val, .fId = rs.fieldsInt("rtfId", 0), _
+                     .Lock = LockSyncData OrElse g_oOperator.GetCellLock(rng.sheetIdx, rng.r1, rng.c1)})
+                rs.MoveNext()
+            End While
+
+        End Using
+    End Sub
 End Class

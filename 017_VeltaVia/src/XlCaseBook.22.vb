@@ -394,4 +394,57 @@ errHandler:
         Resume errH
     End Sub
 
+    Friend Function CheckPrintTimes() As Boolean
+        Try
+
+            Dim o As New cRepCaseRepo()
+            o.Connect(g_newConnState, "", "")
+            ' Falls through to the default False when the check fails. An error also returns
+            ' False, after it has been shown.
+            If o.CheckPrintTimes(Me.m_sRtId, m_sRcId, m_iWftId) Then
+                Return True
+            End If
+        Catch ex As Exception
+            Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, ex.Message, "", True, False)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Nothing runs when no after-print rules are loaded. Errors are shown, not returned.
+    ''' </summary>
+    Friend Sub ExecRuleAfterPrint()
+        Try
+            If m_oRuleUpdPrint Is Nothing OrElse m_oRuleUpdPrint.Count = 0 Then
+                Return
+            End If
+            Dim sTmp As String = ""
+            If Not g_oEMnew.ExecURules(m_oRuleUpdPrint, Me.RtId, Me.RcId, sTmp, _
+                                     sTmp, sTmp, Me.KK, Me.WftId, Me.WftName, sTmp) Then
+                Err.Raise(g_oEMnew.ErrNumber, , g_oEMnew.ErrDescription)
+            End If
+        Catch ex As Exception
+            Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, Err.Description, "", True, False)
+            Exit Sub
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Same as ExecRuleAfterPrint, but with the after-export rules.
+    ''' </summary>
+    Friend Sub ExecRuleAfterExport()
+        Try
+            If m_oRuleUpdExport Is Nothing OrElse m_oRuleUpdExport.Count = 0 Then
+                Return
+            End If
+            Dim sTmp As String = ""
+            If Not g_oEMnew.ExecURules(m_oRuleUpdExport, RtId, RcId, sTmp, _
+                                     sTmp, sTmp, KK, WftId, WftName, sTmp) Then
+                Err.Raise(g_oEMnew.ErrNumber, , g_oEMnew.ErrDescription)
+            End If
+        Catch ex As Exception
+            Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, Err.Description, "", True, False)
+            Exit Sub
+        End Try
+    End Sub
 End Class

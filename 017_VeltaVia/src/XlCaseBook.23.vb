@@ -419,4 +419,123 @@ errHandle:
     End Sub
 
 
+    Friend Sub FormControlEvent(ByVal sheetId As Integer, ByVal shapeName As String)
+        m_oOperator.FormControlValue2Excel(sheetId, shapeName)
+
+    End Sub
+
+    Public Function CanAutoSaveAfterFill() As Boolean
+        ' Ids are "table.field" pairs split by commas, e.g. "3.12,3.15". An entry without a dot,
+        ' or with non-numeric parts, throws.
+        If String.IsNullOrEmpty(Me.m_oTmpProp.AutoSaveFillRtfIds) Then
+            Return False
+        End If
+
+        '已保存过的记录，VInDb中须有数据
+        If Not Me.IsNew AndAlso (VInDb Is Nothing OrElse VInDb.Count() = 0) Then Return False
+
+        '当前记录是否已经保存过，以VInDb是否有数据判断,依据当前记录iId，判断之前是否保存过，是否相等，即缓存有值时
+        Dim strids As String() = Me.m_oTmpProp.AutoSaveFillRtfIds.Split(","c)
+        Dim fieldIdstemp As Integer
+        Dim tableIdstemp As Integer
+        Dim currentFld As XlField
+        Dim fillValue
+        Dim blnIsModify As Boolean = False '记录是否有修改，刚打开的时候无修改，除非是新纪录
+        For Each str As String In strids
+            tableIdstemp = str.Split("."c)(0)
+            fieldIdstemp = str.Split("."c)(1)
+
+            currentFld = Me.m_oXlTabs.GetFld(fieldIdstemp)
+            ' Listed fields not in the book are skipped. If all of them are skipped, a new record
+            ' still returns True.
+            If currentFld Is Nothing Then Continue For
+            fillValue = m_oOperator.GetCellVal(currentFld.sheetId, currentFld.Rng.r1, currentFld.Rng.c1, "")
+            ' Any listed field left empty blocks the auto save.
+            If fillValue Is Nothing OrElse String.IsNullOrEmpty(fillValue.ToString) Then Return False
+
+            '模板执行过程中重新加载的时候，需要比较一下，若第一次不相等，需要列入待保存范围；若两次VInDb中保存的都相等，也列入待保存范围
+            If Not Me.IsNew Then
+                ' Dates in cells come back as OA serial numbers. Converting them lets them compare
+                ' with the stored value.
+                If currentFld.BaseType = CESEnum_BaseType.CET_DATE AndAlso IsNumeric(fillValue) Then
+                    '字段日期型的时候，比较，格式转化
+                    fillValue = Date.FromOADate(fillValue)
+                End If
+
+                ' An existing record that has no stored value for a listed field never auto saves.
+                If Not VInDb.ContainsKey("F" & fieldIdstemp) Then Return False
+                If VInDb("F" & fieldIdstemp) <> fillValue Then
+                    blnIsModify = True
+                End If
+            End If
+
+        Next
+        ' A new record saves once all listed fields are filled. An existing one saves only if at
+        ' least one field differs from VInDb.
+        If Me.IsNew Then
+            Return True
+        Else
+            Return blnIsModify
+        End If
+    End Function
+
+    Public Function GetAutoSaveFillRtfValFromLocal(ignoreFlds As String) As Dictionary(Of String, Object)
+        Dim dicRtfValue As New Dictionary(Of String, Object) '待返回值
+        If String.IsNullOrEmpty(Me.m_oTmpProp.AutoSaveFillRtfIds) Then
+            Return dicRtfValue
+        End If
+        Dim strids As String() = Me.m_oTmpProp.AutoSaveFillRtfIds.Split(","c)
+        Dim fieldId As Integer
+        Dim tableId As Integer
+        Dim currentFld As XlField
+        Dim tableIds As String
+        Dim fldIds As String
+        Dim sql As String
+        Dim params As CLDBCommon.cESParams
+        Dim rsTemp As CLDBCommon.IESRecordset
+        Dim i As Integer
+        Dim ignoreFldIds As String = ""
+        If Not String.IsNullOrEmpty(ignoreFlds) Then
+            ' ignoreFlds is a semicolon list of pairs whose part after the colon is a field name
+            ' such as F12, e.g. "a:F12;b:F15". A pair without a colon throws.
+            Dim ignoreFldInfo As String() = ignoreFlds.Split(";"c)
+            Dim str As String
+            For Each str In ignoreFldInfo
+                ESCore3.PubFunc.AppItemToList(str.Split(":"c)(1), ignoreFldIds, ",")
+            Next
+        End If
+        For Each str As String In strids
+            tableId = str.Split("."c)(0)
+            fieldId = str.Split("."c)(1)
+
+            currentFld = Me.m_oXlTabs.GetFld(fieldId)
+            If currentFld Is Nothing Then Continue For
+            ESCore3.PubFunc.AppItemToList("T" & tableId, tableIds)
+            ESCore3.PubFunc.AppItemToList("F" & fieldId, fldIds)
+
+        Next
+        ' fldIds stays Nothing when no listed field is found, and IsNullOrEmpty catches that.
+        If String.IsNullOrEmpty(fldIds) OrElse String.IsNullOrEmpty(tableIds) Then Return dicRtfValue
+
+        ' All listed tables go into one from clause, and only the first row is read.
+        sql = String.Format("select {0} from {1} where kk=?", fldIds, tableIds)
+        params = New cESParams
+        params.SetText(0, "kk", m_sKk)
+        rsTemp = m_oDbaLocal.ExecQuery(sql, params)
+        Using rsTemp
+            If rsTemp IsNot Nothing AndAlso Not rsTemp.eof Then
+                For i = 0 To rsTemp.fieldCount - 1
+                    '忽略掉地址栏中带看属性的富文本
+                    If ESCore3.PubFunc.ItemExists(rsTemp.fieldName(i), ignoreFldIds, ",") Then
+                        ' Ignored fields are still returned as keys, with Nothing as the value.
+                        dicRtfValue.Add(rsTemp.fieldName(i), Nothing)
+                    Else
+                        dicRtfValue.Add(rsTemp.fieldName(i), rsTemp.fields(i))
+                    End If
+                    
+                Next
+            End If
+        End Using
+        Return dicRtfValue
+    End Function
 End Class

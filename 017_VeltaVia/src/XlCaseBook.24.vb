@@ -293,4 +293,69 @@ L1:
         End If
     End Sub
 
+    ''' <summary>
+    ''' Rules of type ProcedureRun take their settings from the procedure stored under the rule's
+    ''' RuleId, not from the rule itself.
+    ''' </summary>
+    Private Sub GetRuleInfo(ByVal rule As cRuleQry, ByRef fillFlds As String, ByRef fillOp As Enum_RuleFillOp, ByRef setFormulaFlds As String, ByRef lockFlds As String, ByRef showPic As Boolean, ByRef showLink As Boolean, ByRef picFlds As String, ByRef matchFlds As String)
+        If rule.RuleType = Enum_RuleType.ProcedureRun Then
+            Dim oRuleProcedure As cRuleProcedure = m_oRuleProcedures(rule.RuleId)
+            oRuleProcedure.GetInfo(fillFlds, fillOp, setFormulaFlds, lockFlds, showPic, showLink, picFlds, matchFlds)
+        Else
+            rule.GetInfo(fillFlds, fillOp, setFormulaFlds, lockFlds, showPic, showLink, picFlds, matchFlds)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Unknown rule names are skipped without error. A query rule whose Op list holds 8 runs at
+    ''' once. Any rule whose Op list holds 1 or 5 is also queued, so one rule can be both run and
+    ''' queued.
+    ''' </summary>
+    Private Sub AppendTriggerRules(ByVal rtfId As Int32, ByVal rules As String)
+        If String.IsNullOrEmpty(rules) Then Exit Sub
+        Dim aryRule() As String = rules.Split(","c)
+        Dim rule As cRuleBase
+        Dim appendRules As String = ""
+        For Each ruleName As String In aryRule
+            If Not m_oRuleAll.ContainsKey(ruleName) Then Continue For
+            rule = m_oRuleAll(ruleName)
+            If TypeOf rule Is cRuleQry Then
+                If ItemExists(8, rule.Op, ",") Then
+                    CalExecQry(DirectCast(rule, cRuleQry), True)
+                End If
+            End If
+            If ItemExists(1, rule.Op, ",") OrElse ItemExists(5, rule.Op, ",") Then
+                AppItemToList(ruleName, appendRules, ",", False)
+            End If
+        Next
+        If Not String.IsNullOrEmpty(appendRules) Then m_oRuleAgent.AppendRules(appendRules, False, False, 0, True)
+        ' This runs whenever the list is non-empty, even if no rule was queued.
+        OnTime()
+    End Sub
+
+    Friend Sub SetPrtPropRoot(ByVal value As Xml.XmlElement)
+        m_oPrtPropRoot = value
+    End Sub
+
+    Public Enum EnumUpdOp
+        UpdVal
+        InsertRC
+        DeleteRC
+    End Enum
+
+    ''' <summary>
+    ''' Marked Serializable, so every field's type must also be serializable for an instance to
+    ''' serialize.
+    ''' </summary>
+    <Serializable()>
+    Public Class tUpdInfo
+        Public Rng As XlRng
+        Public Val(,) As Object
+        Public UpdOp As EnumUpdOp
+        Public NofInsOrDel As Int32
+        Public Bt As CESEnum_BaseType
+        Public tSty As CESEnum_TabStyle
+        Public fId As Int32
+        Public Lock As Boolean
+    End Class
 End Class

@@ -41,5 +41,6 @@ Partial Friend Class XlCaseBook : Inherits XlBook
         Public fldIdsHasAutoIdBeforeSave As String
         Public fldsHasBarcodeBefSave As String
         Public tId As Integer
+        Public fldsBase64 As String
     End Structure
 End Class

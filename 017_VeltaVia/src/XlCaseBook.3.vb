@@ -346,4 +346,127 @@ Partial Friend Class XlCaseBook
         End Get
     End Property
 
+    Private Function ExecStopCond(ByVal qry As cRuleQry, ByVal judgeAt As CESEnum_RuleQryStopCondJudgeAt)
+        'if judgeAt=Start,针对定时和持续，长度不同，断点触发任务开始时如果请求成立也执行，例如6点时我帮忙(查询中排除忙)，7点时1号复合，下一步结果为真，但不用执行
+        '             =Exec ,针对公式，因为也需要作为触发条件
+        Dim destTab As XlTable
+        ' A condition configured for the other judging point never stops the rule.
+        If qry.StopCondJudgeAt <> judgeAt Then Return False
+        If String.IsNullOrEmpty(qry.StopCondSpec) Then Return False
+        Try
+            destTab = m_oXlTabs.Item(qry.DestTabLocalName)
+            Dim getValue As String = m_oRuleAgent.getRepVar(qry.StopCondSpec)
+            Me.Rule_GetRepVar(getValue, destTab.TabId, False, Nothing, True)
+            If m_oRuleAgent.AnswerIsTrue(qry.StopCondSpec, m_sRtId, m_sRcId, m_sKk, m_sWftName) Then
+                Return True
+            Else
+                If m_oRuleAgent.ErrNumber <> 0 Then
+                    ' A rule-agent error is raised only so that it is echoed below. The function
+                    ' still returns False and the rule keeps running.
+                    Throw New ESCustomedException(m_oRuleAgent.ErrDescription, m_oRuleAgent.ErrNumber)
+                End If
+            End If
+        Catch ex As System.Exception
+            ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, ex.Message, "ExecStopCond", True, False)
+        End Try
+        Return False
+    End Function
+    Private Function ExecStartCond(ByVal qry As cRuleQry) As Object
+        '下面跟stopCond不同，对应公式类型是没有startCond的，所以设当作true立执行
+        If String.IsNullOrEmpty(qry.StartCondSpec) Then Return True
+        Try
+            Dim getValue As String = m_oRuleAgent.getRepVar(qry.StartCondSpec)
+            ' Table id 0 is passed here, while the stop condition is evaluated against the
+            ' destination table.
+            Me.Rule_GetRepVar(getValue, 0, False, Nothing, True)
+            ' A false condition, or one that fails to evaluate, reaches the end with no value
+            ' returned, so CalExecQry does not schedule the rule.
+            If m_oRuleAgent.AnswerIsTrue(qry.StartCondSpec, m_sRtId, m_sRcId, m_sKk, m_sWftName) Then
+                Return True
+            Else
+                If m_oRuleAgent.ErrNumber <> 0 Then
+                    Throw New ESCustomedException(m_oRuleAgent.ErrDescription, m_oRuleAgent.ErrNumber)
+                End If
+            End If
+        Catch ex As System.Exception
+            ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, ex.Message, "ExecStartCond", True, False)
+        End Try
+
+    End Function
+
+    Private Sub SetFillPrompt(ByVal disabledFlds As String)
+        If Not Me.m_bHasFillPromptFld Then Exit Sub
+        If m_bReadOnly OrElse m_bWiIsReadOnly Then Exit Sub
+        Dim xlTab As XlTable
+        Dim i, r, c As Integer
+        Dim xlFld As XlField
+        For Each xlTab In m_oXlTabs
+            For i = 1 To xlTab.FieldNum
+                c = 0
+                xlFld = xlTab.Item(i)
+                ' Fields listed in disabledFlds, which Show passes as lockFlds, get no prompt.
+                If PubFunc.ItemExists(CStr(xlFld.fldId), disabledFlds, ",") Then Continue For
+                If Not String.IsNullOrEmpty(xlFld.fillPrompt) Then
+                    If xlTab.Style = CESEnum_TabStyle.esFormTabRC Then
+                        r = 1
+                    ElseIf xlTab.Style = CESEnum_TabStyle.esFormTabR OrElse _
+                        (xlTab.Style = CESEnum_TabStyle.esFormTabRC_R AndAlso xlFld.headMark = 1) Then
+                        ' Here c holds the first row or column and r holds the count. For example,
+                        ' rows 3 to 7 give c = 3 and r = 5.
+                        c = xlFld.Rng.r1
+                        r = xlFld.Rng.r2 - c + 1
+                    ElseIf xlTab.Style = CESEnum_TabStyle.esFormTabC OrElse _
+                        (xlTab.Style = CESEnum_TabStyle.esFormTabRC_R AndAlso xlFld.headMark = 2) Then
+                        c = xlFld.Rng.c1
+                        r = xlFld.Rng.c2 - c + 1
+                    End If
+                    Me.AddFillPrompt_byFld(xlFld, xlTab.Style, c, r)
+                End If
+            Next
+        Next
+        ' The cached prompt styles are applied once, after every field has been visited.
+        Me.m_oOperator.SetStyleOfFillPromptCell_All()
+    End Sub
+
+    Private Sub AddFillPrompt_byFld(ByVal f As XlField, ByVal rcFlag As CESEnum_TabStyle, ByVal base As Integer, ByVal num As Integer)
+        Dim r1, r2, c1, c2 As Integer
+        Dim valid As Boolean = False
+        If rcFlag = CESEnum_TabStyle.esFormTabR OrElse _
+            (rcFlag = CESEnum_TabStyle.esFormTabRC_R AndAlso f.headMark = 1) Then  '个案按行，域行相同
+            r1 = base : r2 = base + num - 1
+            ' The span base to base + num - 1 must lie inside the field's rows, otherwise no
+            ' prompt is added. For example, a field on rows 3 to 7 accepts base 3 with num 5.
+            valid = (f.Rng.r1 <= r1) And (f.Rng.r2 >= r1) And (f.Rng.r1 <= r2) And (f.Rng.r2 >= r2)
+            If Not valid Then Exit Sub
+            c1 = f.Rng.c1 : c2 = f.Rng.c2
+        ElseIf rcFlag = CESEnum_TabStyle.esFormTabC OrElse _
+            (rcFlag = CESEnum_TabStyle.esFormTabRC_R AndAlso f.headMark = 2) Then      '个案按列，列相同
+            c1 = base : c2 = base + num - 1
+            valid = (f.Rng.c1 <= c1) And (f.Rng.c2 >= c1) And (f.Rng.c1 <= c2) And (f.Rng.c2 >= c2)
+            If Not valid Then Exit Sub
+            r1 = f.Rng.r1 : r2 = f.Rng.r2
+        ElseIf rcFlag = CESEnum_TabStyle.esFormTabRC Then
+            r1 = f.Rng.r1 : r2 = f.Rng.r2
+            c1 = f.Rng.c1 : c2 = f.Rng.c2
+        End If
+
+        Me.AddFillPrompt_byFld(f, r1, c1, r2, c2)
+    End Sub
+
+    Private Sub AddFillPrompt_byFld(ByVal f As XlField, Optional ByVal r1 As Integer = 0, _
+        Optional ByVal c1 As Integer = 0, Optional ByVal r2 As Integer = 0, Optional ByVal c2 As Integer = 0)
+        ' A zero bound falls back to the field's own range. RC tables and any unmatched style
+        ' arrive here with all four bounds at zero.
+        If r1 = 0 Then r1 = f.Rng.r1
+        If r2 = 0 Then r2 = f.Rng.r2
+        If c1 = 0 Then c1 = f.Rng.c1
+        If c2 = 0 Then c2 = f.Rng.c2
+        Me.m_oOperator.CacheStyleOfFillPromptCellOnFld(f.fillPrompt, f.sheetId, r1, c1)
+    End Sub
+
+    Friend Sub InitOpGrps()
+        Dim rpOpGrps As New cTmpOpGroupRepo
+        rpOpGrps.Connect(g_newConnState, "", "")
+        Me.m_oOpGrps = rpOpGrps.GetAll(m_sRtId, m_iWftId)
+    End Sub
 End Class

@@ -312,4 +312,97 @@ L1:
         End With
     End Sub
 
+    Private Sub CreateAttchFldRule(tabs As ESRtTables)
+        Dim rule As New cRuleQryRepo
+        Call rule.ConnectLocal(g_newConnState.db, "")
+        Call rule.ConvertAttchFldToRule(tabs, m_iWftId, True, g_newConnState.dbmsType)
+    End Sub
+
+    ''' <summary>
+    ''' Reads one row for this template and workflow. With no row, m_oFillProp keeps its previous
+    ''' values. Fields 0 to 5 are read by position, so the column order of Rt_FillProp matters.
+    ''' </summary>
+    Private Sub Case_FillPropFromLocal_()
+        Dim sqlC As New CLDBCommon.cESParams
+        sqlC.SetText(0, "rtId", m_sRtId, False, False, Nothing)
+        sqlC.SetInt(1, "TId", m_iWftId, False, Nothing)
+
+        Dim rs As CLDBCommon.IESRecordset
+        rs = m_oDbaLocal.SelectTable("Rt_FillProp", "*", sqlC, Nothing, Nothing, Nothing, Nothing)
+        Using rs
+            With rs
+                If .eof Then Exit Sub
+                m_oFillProp.rtId = .fields(0)
+                m_oFillProp.fldsHasAuth = .fields(1)
+                m_oFillProp.fldsHasAutoIdBefsave = .fields(2)
+                m_oFillProp.IndexSpec = .fields(3)
+                m_oFillProp.fldIdsHasAutoIdBeforeSave = .fields(4)
+                m_oFillProp.fldsHasBarcodeBefSave = .fields(5)
+                m_oFillProp.tId = .fields("TId")
+                m_oFillProp.fldsBase64 = .fields("FldsBase64")
+            End With
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Builds XlTables for every template table, then sets autoId and barcode triggers. Any error,
+    ''' including one raised in a called method, returns False and is recorded in m_err. Tables
+    ''' added before the error stay in m_oXlTabs.
+    ''' </summary>
+    Friend Function InitTables_() As Boolean
+        On Error GoTo OnError
+
+        Case_FillPropFromLocal_()
+
+        Dim tab As ESRtTable
+
+        Dim lTabCount As Integer
+        Dim lTabNo As Integer
+        Dim lTabColNo As Integer
+
+        Dim s() As String
+
+
+        Dim xlTab As XlTable
+
+        m_oTabs = SimpleQry.GetRttsFromLocalDB(m_sRtId)
+
+        With m_oTabs
+            lTabCount = .Count
+            For lTabNo = 0 To lTabCount - 1
+                tab = .Item(lTabNo)
+                If tab.Style <> CESEnum_TabStyle.EST_Combine Then
+                    xlTab = New XlTable
+                    Call InitTables_1Tab_(xlTab, tab, -1)
+                    m_oXlTabs.Add(xlTab)
+                    ''''先定义所有的单个附属表
+                Else
+                    '''如果是组合表，三个表都初始化
+                    s = Split("1,2,0", ",")
+                    For lTabColNo = 0 To UBound(s)
+                        xlTab = New XlTable
+                        Call InitTables_1Tab_(xlTab, tab, s(lTabColNo))
+                        m_oXlTabs.Add(xlTab)
+                    Next
+                End If
+            Next
+
+            .HasSpecialFld(m_bHasPicFld, m_bHasLinkFld, m_bHasLinkTo, m_sFldsHasLinkTo, m_bHasSpecialFld, _
+            m_sSpecialFlds, m_bHasFillPromptFld) '为工作簿的补写 如果有linkto字段 则cloudcell为补录状态 
+
+
+            ' These look up m_oXlTabs, so they run only after every table has been added.
+            Call Rule_setFldPropTriggerAutoId(m_oFillProp.fldsHasAuth)
+            Call Rule_setFldPropTriggerBarcode(m_oFillProp.fldsHasAuth)
+
+            InitTables_ = True
+        End With
+ExitHere:
+        Exit Function
+OnError:
+        InitTables_ = False
+        Call ErrorControl.AssignErr(m_err, CStr(Err.Number), Err.Description, _
+       "initTables")
+        Resume ExitHere
+    End Function
 End Class

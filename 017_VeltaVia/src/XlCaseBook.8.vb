@@ -245,4 +245,186 @@ Partial Friend Class XlCaseBook
         Next
     End Sub
 
+    ''' <summary>
+    ''' Moves the first case_format entry of field f still at r = 0 to the cell for rn and cn. The
+    ''' offset rules are the same as in Rule_refreshPicOrLink.
+    ''' </summary>
+    Private Sub Rule_refreshFldSpecial(ByRef t As XlTable, ByRef f As XlField, Optional ByVal rn As Integer = 0, Optional ByVal cn As Integer = 0)
+        Dim rtf_rowIdx As Integer
+        Dim rtf_colIdx As Integer
+        Dim strSql As String
+        Dim params As CLDBCommon.cESParams
+
+        rtf_rowIdx = f.Rng.r1
+        rtf_colIdx = f.Rng.c1
+
+        If t.Style = ESEnum.CESEnum_TabStyle.ES_TAB_FIX Then
+            'do nothing
+        ElseIf t.Style = ESEnum.CESEnum_TabStyle.ES_TAB_ROW Then
+            rtf_rowIdx = rtf_rowIdx + rn - 1
+        ElseIf t.Style = ESEnum.CESEnum_TabStyle.ES_TAB_COL Then
+            rtf_colIdx = rtf_colIdx + rn - 1
+        Else
+            rtf_rowIdx = rtf_rowIdx + rn - 1
+            rtf_colIdx = rtf_colIdx + cn - 1
+        End If
+
+        params = New CLDBCommon.cESParams()
+        params.SetText(0, "kk", m_sKk, False, False, Nothing)
+
+        strSql = "select  _ROWID_ as rowId from case_format where kk = ? and rtfId = " _
+            & f.fldId & " and r = 0"
+        Using rs As CLDBCommon.IESRecordset = m_oDbaLocal.ExecQuery(strSql, params, Nothing)
+            If Not rs.eof Then
+                strSql = "update case_format set r=@r,c=@c" _
+                    & " where kk=? and rtfId=" & f.fldId & " and rowId = " & rs(0)
+                strSql = Replace(strSql, "@r", rtf_rowIdx)
+                strSql = Replace(strSql, "@c", rtf_colIdx)
+                m_oDbaLocal.ExecSql(strSql, params, Nothing, False, Nothing)
+            End If
+        End Using
+    End Sub
+
+    Private Sub Show_FormControl()
+        ' Form controls are placed only when the login feature level reaches featureControl.
+        If g_newConnState.loginInfo.feature < ESEnum.CESEnumFeatureNO.featureControl Then
+            Exit Sub
+        End If
+        ' Controls are made non-editable when either the case or the work item is read-only.
+        Dim formControlCanEdit As Boolean = If(m_bReadOnly Or m_bWiIsReadOnly, 0, 1)
+        Dim rs As CLDBCommon.IESRecordset
+        rs = GetFormControl()
+        Using rs
+            If rs.eof Then Exit Sub
+
+            Dim f As XlField
+            Dim ct As CESEnum_StdFormControlType
+            Dim rtfId As Integer, maxOfRow As Integer, t As CESEnum_TabStyle
+            Dim data As String
+
+
+            While Not rs.eof
+                rtfId = rs("rtfId")
+                ct = rs.fieldsInt("ct", 0)
+                maxOfRow = rs.fieldsInt("maxOfRow", 0)
+                data = rs("data")
+                f = m_oXlTabs.GetFld(rtfId)
+                ' f.Parent is cast to XlTable, so every rtfId in case_formcontrol must resolve to
+                ' a field.
+                t = CType(f.Parent, XlTable).Style
+                m_oOperator.MakeFormControl(f.Rng.sheetIdx, f.Rng.r1, f.Rng.c1, f.Rng.r2, f.Rng.c2, ct, t, data, maxOfRow, formControlCanEdit) 'free formcontrol check button to easy edit(2)
+                rs.MoveNext()
+            End While
+        End Using
+        'add for document level event
+        '遇到"控件变化事件"及“单元格变化事件”时，对事件文本中的runinfo控件进行判断，
+        '提取其linkfield参数值，若该op(不巧，判断的几个条件）与当前路径op相同，
+        '则调节linkfield所代表的fldid控件的值，实现相互联动
+        m_oOperator.MakeFormControlEventMethod("FormControlEvent", "")
+    End Sub
+
+    Private Sub AddFormControl_InsertRow(ByVal rcFlag As CESEnum_TabStyle, ByVal sheetId As Integer, ByVal base As Integer, ByVal num As Integer)
+        If g_newConnState.loginInfo.feature < ESEnum.CESEnumFeatureNO.featureControl Then
+            Exit Sub
+        End If
+        Dim formControlCanEdit As Boolean = If(m_bReadOnly Or m_bWiIsReadOnly, 0, 1)
+        Dim rs As CLDBCommon.IESRecordset
+        rs = GetFormControl()
+        Using rs
+            If rs.eof Then Exit Sub
+
+            Dim bRange As Boolean, f As XlField
+            Dim sC1 As Integer, sC2 As Integer
+            Dim sR1 As Integer, sR2 As Integer
+            Dim ct As CESEnum_StdFormControlType
+            Dim rtfId As Integer, maxOfRow As Integer, t As CESEnum_TabStyle
+            Dim data As String
+
+            While Not rs.eof
+                rtfId = rs("rtfId")
+                ct = rs.fieldsInt("ct", 0)
+                maxOfRow = rs.fieldsInt("maxOfRow", 0)
+                data = rs("data")
+                f = m_oXlTabs.GetFld(rtfId)
+                t = CType(f.Parent, XlTable).Style
+                ' Only fields on this sheet whose table grows in the same direction as the insert
+                ' are handled.
+                If t <> rcFlag OrElse f.sheetId <> sheetId Then
+                    rs.MoveNext()
+                    Continue While
+                End If
+                If rcFlag = ESEnum.CESEnum_TabStyle.ES_TAB_ROW Then
+                    sR1 = base
+                    sR2 = base + num - 1
+                    ' The inserted block, from base to base + num - 1, must lie wholly inside the
+                    ' field. For example, with a field on rows 5 to 10, inserting 3 rows at row 7
+                    ' (rows 7 to 9) remakes the control, while inserting at row 9 (rows 9 to 11)
+                    ' skips it.
+                    bRange = f.Rng.r1 <= sR1 And f.Rng.r2 >= sR1 And f.Rng.r1 <= sR2 And f.Rng.r2 >= sR2
+                    If Not bRange Then
+                        rs.MoveNext()
+                        Continue While
+                    End If
+                    sC1 = f.Rng.c1
+                    sC2 = f.Rng.c2
+                ElseIf rcFlag = ESEnum.CESEnum_TabStyle.ES_TAB_COL Then
+                    sC1 = base
+                    sC2 = base + num - 1
+                    bRange = f.Rng.c1 <= sC1 And f.Rng.c2 >= sC1 And f.Rng.c1 <= sC2 And f.Rng.c2 >= sC2
+                    If Not bRange Then
+                        rs.MoveNext()
+                        Continue While
+                    End If
+                    sR1 = f.Rng.r1
+                    sR2 = f.Rng.r2
+                End If
+                'free formcontrol check button to easy edit(2)
+                m_oOperator.MakeFormControl(sheetId, f.Rng.r1, f.Rng.c1, f.Rng.r2, f.Rng.c2, ct, t, data, maxOfRow, formControlCanEdit)
+                rs.MoveNext()
+            End While
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The caller owns the returned recordset and must dispose of it.
+    ''' </summary>
+    Private Function GetFormControl() As CLDBCommon.IESRecordset
+        Dim rs As CLDBCommon.IESRecordset
+        Dim sSql As String
+        Dim params As CLDBCommon.cESParams
+
+        params = New CLDBCommon.cESParams()
+        params.SetText(0, "kk", m_sKk, False, False, Nothing)
+        sSql = "select stdId,ct,maxOfRow,rtfId,data from case_formcontrol where kk=?"
+        rs = m_oDbaLocal.ExecQuery(sSql, params, Nothing)
+        Return rs
+    End Function
+    ' add for 公式控件的运用
+    Friend Sub SetFormControlValue()
+        Dim nTab As Integer = m_oXlTabs.Count
+        For tc As Integer = 1 To nTab
+            With m_oXlTabs.Item(tc)
+                Dim iFld As Integer = .FieldNum
+                For fc As Integer = 1 To iFld
+                    Dim f As XlField = .Item(fc)
+                    If f.StdType = CESEnum_StdType.ES_FormControl Then
+                        ' Fixed tables set a single cell. Row tables set column c1 on every row of
+                        ' the field, and column tables set row r1 on every column. Tables of other
+                        ' styles get no value set.
+                        If .Style() = CESEnum_TabStyle.ES_TAB_FIX Then
+                            m_oOperator.SetFormControlValue(f.sheetId, f.Rng.r1, f.Rng.c1)
+                        ElseIf .Style() = CESEnum_TabStyle.ES_TAB_ROW Then
+                            For rc As Integer = f.Rng.r1 To f.Rng.r2
+                                m_oOperator.SetFormControlValue(f.sheetId, rc, f.Rng.c1)
+                            Next
+                        ElseIf .Style() = CESEnum_TabStyle.ES_TAB_COL Then
+                            For cc As Integer = f.Rng.c1 To f.Rng.c2
+                                m_oOperator.SetFormControlValue(f.sheetId, f.Rng.r1, cc)
+                            Next
+                        End If
+                    End If
+                Next
+            End With
+        Next
+    End Sub
 End Class

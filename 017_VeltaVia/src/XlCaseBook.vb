@@ -505,4 +505,278 @@ Partial Friend Class XlCaseBook
             m_oDbaLocal.UpdateTable(sTName, vSql, sSql, Nothing, Nothing, Nothing)
         Next
     End Sub
+    Property VInDb As Dictionary(Of String, Object)
+        Get
+            Return m_hVInDb
+        End Get
+        Set(value As Dictionary(Of String, Object))
+            m_hVInDb = value
+        End Set
+    End Property
+
+    Private m_oRuleAll As cRules
+
+    Private m_oOpGrps As List(Of cTmpOpGroup)
+
+    Private m_oRuleProcedures As cRuleProcedures
+
+    Private m_oRuleUpds As cRules
+    Private m_oRuleUpdPrint As cRules
+    Private m_oRuleUpdExport As cRules
+    Private m_bHasURuleWhenSave As Boolean
+
+    Private m_bHasFillPromptFld As Boolean
+
+    Private m_bCreate As Boolean
+
+    Friend ReadOnly Property Create() As Boolean
+        Get
+            Return m_bCreate
+        End Get
+    End Property
+
+    Friend Property CanUnprotect() As Boolean
+        Get
+            Return m_bCanUnprotect
+        End Get
+        Set(ByVal value As Boolean)
+            m_bCanUnprotect = value
+        End Set
+    End Property
+
+    Friend ReadOnly Property OpGrps() As List(Of cTmpOpGroup)
+        Get
+
+            Return m_oOpGrps
+        End Get
+    End Property
+
+    Friend ReadOnly Property AllRules() As cRules
+        Get
+            Return m_oRuleAll
+        End Get
+    End Property
+
+    Friend Property ManualUnProtected() As Boolean
+        Get
+            Return m_bManualUnProtected
+        End Get
+        Set(ByVal value As Boolean)
+            m_bManualUnProtected = value
+        End Set
+    End Property
+
+    Friend ReadOnly Property Tmp() As cTmp
+        Get
+            Return m_oTmp
+        End Get
+    End Property
+
+    Private m_bCanUnprotect As Boolean
+
+    Private m_bManualUnProtected As Boolean
+
+    Dim m_hVInDb As Dictionary(Of String, Object)
+
+    Public EnableShareDoc As Boolean = False
+    Public OpenTime As DateTime
+
+    ''' <summary>
+    ''' Shared by every instance, which makes ApplyUpdStack process-wide exclusive.
+    ''' </summary>
+    Private Shared locker As New Object
+
+    Private m_oUpdStack As New List(Of tUpdInfo)
+    ''' <summary>
+    ''' Holds the rcUpdId values already replayed by ApplyUpdStack.
+    ''' </summary>
+    Private m_oUpdStackApplyed As New HashSet(Of Integer)   '已经应用过的UpdStack
+    Private m_sUpdStackPicNames As String = ""
+    Private m_sUpdStackLinkNames As String = ""
+    ''' <summary>
+    ''' 0 means no update id has been allocated yet.
+    ''' </summary>
+    Private m_iUpdStackUpdId As Integer = 0
+    Public LockSyncData As Boolean = False
+
+    ''' <summary>
+    ''' Also clears the applied-id set, so ids already applied will be accepted again.
+    ''' </summary>
+    Public Sub ClearUpdStack()
+        m_oUpdStack.Clear()
+        m_oUpdStackApplyed.Clear()
+        m_sUpdStackPicNames = ""
+        m_sUpdStackLinkNames = ""
+        m_iUpdStackUpdId = 0
+    End Sub
+    ''' <summary>
+    ''' Returns False when no cell edits, picture names or link names are queued. Otherwise it
+    ''' fills updId with one id taken from the system sequence on first use. The same id is then
+    ''' returned until ClearUpdStack sets it back to 0.
+    ''' </summary>
+    Public Function HasUpdStack(ByRef updId As Integer) As Boolean
+        If m_oUpdStack.Count = 0 AndAlso String.IsNullOrEmpty(m_sUpdStackPicNames) AndAlso String.IsNullOrEmpty(m_sUpdStackLinkNames) Then Return False
+        If m_iUpdStackUpdId = 0 Then m_iUpdStackUpdId = DBHelper.GetSysId(modESXlMain.g_newConnState, CESEnum_SysId.Updid, 1, "")
+        updId = m_iUpdStackUpdId
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' True when either the picture-name list or the link-name list is non-empty, even if no
+    ''' cell edits are queued.
+    ''' </summary>
+    Public Function HasUpdStackPicsOrLinks() As Boolean
+        Return CBool(If(String.IsNullOrEmpty(m_sUpdStackPicNames) AndAlso String.IsNullOrEmpty(m_sUpdStackLinkNames), 0, 1))
+    End Function
+
+    ''' <summary>
+    ''' Returns an empty string instead of "[]" when nothing is queued.
+    ''' </summary>
+    Public Function UpdStack() As String
+        If m_oUpdStack.Count > 0 Then
+            Dim str = Newtonsoft.Json.JsonConvert.SerializeObject(m_oUpdStack)
+            Return str
+        End If
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Replays cell, picture, link and row/column edits that another client pushed as JSON, in
+    ''' the List(Of tUpdInfo) form that UpdStack produces. Each rcUpdId is applied at most once
+    ''' until ClearUpdStack.
+    ''' </summary>
+    Public Sub ApplyUpdStack(rcUpdId As Integer, updStatckFromOtherClient As String)
+        ' rcUpdId is recorded only after the whole list has been processed. If the JSON cannot
+        ' be read, the id stays unrecorded and a later push with the same id is tried again.
+        If m_oUpdStackApplyed.Contains(rcUpdId) Then Exit Sub
+
+        Dim bEvtClosed As Boolean = False
+        Dim bReshUnClosed As Boolean = False
+        Dim bSheetUnPrected As Boolean = False
+        Try
+            ' locker is Shared, so applies from every book in the process run one at a time.
+            ' Monitor.Exit in Finally always releases it.
+            Monitor.Enter(locker)
+            '等待DD宏事件执行完毕
+            Do While (modESXlMain.g_oOperator.InEditMode)
+                ' Polls once a second until the operator leaves edit mode, so a pushed value
+                ' does not land in the middle of a local edit. There is no timeout.
+                Thread.Sleep(1000)
+            Loop
+
+            ' Each Disable or UnProtect result is kept so the Finally block restores only what
+            ' this call changed.
+            bEvtClosed = Me.DisableEvent()
+            bReshUnClosed = Me.DisableRefresh()
+
+            bSheetUnPrected = Me.UnProtectBook(False)
+            Dim lstUpdUnit = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of tUpdInfo))(updStatckFromOtherClient)
+            For Each u In lstUpdUnit
+                ' A failing unit is skipped on its own, so the remaining units are still
+                ' applied.
+                Try
+                    Select Case u.UpdOp
+                        Case EnumUpdOp.UpdVal
+                            If u.fId <> 0 Then
+                                Dim fld = m_oXlTabs.GetFld(u.fId)
+                                If fld IsNot Nothing Then
+                                    Dim t = fld.Parent
+                                    ' In a Row-style table the local rows may have moved since
+                                    ' the sender captured the range, so the field's current
+                                    ' range replaces the one received.
+                                    If t.Style = CESEnum_TabStyle.Row Then
+                                        If u.Rng.r1 <> fld.Rng.r1 OrElse u.Rng.c1 <> fld.Rng.c1 Then
+                                            u.Rng.r1 = fld.Rng.r1
+                                            u.Rng.c1 = fld.Rng.c1
+                                            u.Rng.r2 = fld.Rng.r2
+                                            u.Rng.c2 = fld.Rng.c2
+                                        End If
+                                    End If
+                                End If
+                            End If
+                            ' Pictures and links are not written as cell values. They are
+                            ' fetched from the database and redrawn.
+                            If u.Bt = CESEnum_BaseType.Pic Then
+                                ApplyUpdStackPics(u)
+                            ElseIf u.Bt = CESEnum_BaseType.Link Then
+                                ApplyUpdStackLinks(u)
+                            ElseIf u.Val.GetLength(0) > 1 Then
+                                '数组
+                                m_oOperator.SetTableValsCache(u.Val)
+                                ' Val has more than one row here, so the whole block r1:c1 to
+                                ' r2:c2 is written from the cache set just before. The cell is
+                                ' left unlocked only when u.Lock is False.
+                                m_oOperator.SetRngVal_n_(u.Rng.sheetIdx, u.Rng.r1, u.Rng.c1, u.Rng.r2, u.Rng.c2, 1, u.tSty, u.Bt, False, 0, False, False, u.Lock, 1, 1, True, False, Not u.Lock, False)
+                            Else
+                                ' With a single row, only Val(0,0) is written, at r1,c1.
+                                m_oOperator.setRngVal_1(u.Val(0, 0), u.Rng.sheetIdx, u.Rng.r1, u.Rng.c1, u.Bt, False, False, u.Lock, False, Not u.Lock)
+                            End If
+                        Case EnumUpdOp.InsertRC
+                            ' For a Col-style table the insert position is r1. For any other
+                            ' style it is c1. The same rule applies to DeleteRC below.
+                            InsertRow(u.tSty, u.Rng.sheetIdx, IIf(u.tSty = CESEnum_TabStyle.Col, u.Rng.r1, u.Rng.c1), u.NofInsOrDel, Nothing, 0, False, False, False, True)
+                        Case EnumUpdOp.DeleteRC
+                            DeleteRC(u.tSty, IIf(u.tSty = CESEnum_TabStyle.Col, u.Rng.r1, u.Rng.c1), u.NofInsOrDel, Nothing, u.Rng.sheetIdx, False, True)
+                    End Select
+                Catch ex2 As Exception
+                End Try
+
+            Next
+            ' ActV is refreshed from the operator after the batch, since the edits may have
+            ' changed the active value.
+            Me.ActV = m_oOperator.value2
+            m_oUpdStackApplyed.Add(rcUpdId)
+        Catch ex As Exception
+            ESCore3.[Public].CesDebug.UnitTest_DEBUG("ApplyUpdStack error: " + ex.Message, "ces_cax_log.txt", True, "")
+        Finally
+            Try
+                If bEvtClosed Then
+                    Me.EnableEvent()
+                End If
+                ' The book is protected again only if this call removed the protection.
+                If bSheetUnPrected Then
+                    Me.ProtectBook(0)
+                End If
+                If bReshUnClosed Then
+                    Me.EnableRefresh()
+                End If
+            Catch ex As Exception
+            End Try
+
+            Monitor.Exit(locker)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The range is cleared before the name is checked. An empty picture name therefore leaves
+    ''' the cell empty instead of showing the old picture.
+    ''' </summary>
+    Private Sub ApplyUpdStackPics(u As tUpdInfo)
+        Me.Rule_clearRng(0, u.Rng, False, True, True, False, False, False)
+        Dim picName As String = u.Val(0, 0)
+        If String.IsNullOrEmpty(picName) Then Exit Sub
+        Dim oPic As New ESCasePic
+        oPic.Connect(modESXlMain.g_newConnState, "", "")
+        ' The picture is loaded into local storage under the current kk and rcId before
+        ' Show_Pic_ redraws, so the redraw can find it.
+        oPic.Db2Local_(CESEnum_PicOrLink.Pic, m_sKk, m_sRcId, "", picName, True, False, True, False)
+        Me.Show_Pic_(False, False, False, False, False)
+        ' Only the top-left cell r1,c1 is relocked according to u.Lock.
+        modESXlMain.g_oOperator.SetRngLocked(u.Rng.sheetIdx, u.Rng.r1, u.Rng.r1, u.Rng.c1, u.Rng.c1, u.Lock, True, ObtaTor.CESEnum_SetPromptStyleType.None)
+    End Sub
+
+    ''' <summary>
+    ''' Same order as ApplyUpdStackPics: clear, load under the current kk and rcId, redraw, then
+    ''' relock the top-left cell.
+    ''' </summary>
+    Private Sub ApplyUpdStackLinks(u As tUpdInfo)
+        Me.Rule_clearRng(0, u.Rng, False, True, True, True, False, False)
+        Dim linkName As String = u.Val(0, 0)
+        If String.IsNullOrEmpty(linkName) Then Exit Sub
+        Dim oLink As New ESCasePic
+        oLink.Connect(modESXlMain.g_newConnState, "", "")
+        oLink.Db2Local_(CESEnum_PicOrLink.Link, m_sKk, m_sRcId, "", linkName, True, False, True, False)
+        Me.Show_Link_(False, False)
+        modESXlMain.g_oOperator.SetRngLocked(u.Rng.sheetIdx, u.Rng.r1, u.Rng.r1, u.Rng.c1, u.Rng.c1, u.Lock, True, ObtaTor.CESEnum_SetPromptStyleType.None)
+    End Sub
 End Class

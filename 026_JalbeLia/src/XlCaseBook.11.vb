@@ -26,111 +26,6 @@ Partial Friend Class XlCaseBook
         Next
     End Sub
 
-    Private Sub ProcFldChangeForShareDoc(ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByVal oFld As XlField, _
-                                        ByVal oTab As XlTable, ByRef hFlds As HashSet(Of Integer))
-        'Share Doc
-        If Not hFlds Is Nothing AndAlso hFlds.Contains(oFld.fldId) Then
-            Exit Sub
-        End If
-
-        If Not hFlds Is Nothing Then
-            hFlds.Add(oFld.fldId)
-        End If
-
-        Dim oRng As New XlRng()
-
-        Dim curV As Object
-        ' Vertical tables and single cells queue only the top-left value as a 1x1 array, even when
-        ' r2 or c2 reach further; the range still spans r1..r2, c1..c2.
-        If (oTab.Style = CESEnum_TabStyle.ESTabStyle_Ver OrElse (r1 = r2 AndAlso c1 = c2)) Then
-            oRng.SetRng(r1, c1, r2, c2, oTab.SheetId)
-
-
-            Dim v(0, 0) As Object
-            v(0, 0) = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1)
-            curV = v
-
-        ElseIf ((oTab.Style = CESEnum_TabStyle.ESTabStyle_Hor OrElse (oTab.Style = CESEnum_TabStyle.ESTabStyle_MultiHorVer AndAlso oFld.headMark = 1))) Then
-            oRng.SetRng(r1, oFld.Rng.c1, r2, oFld.Rng.c2, oTab.SheetId)
-
-            Dim n As Integer
-            Dim vData As Object = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1, oRng.r2, oRng.c2)
-            ' getValue2 returns a 1-based array here, hence the i + 1 indexes.
-            n = vData.GetLength(0)
-
-            Dim i As Integer
-            Dim v(1, n - 1) As Object
-
-            For i = 0 To n - 1
-                ' Row 0 holds the 1-based record index within the field. A field starting at row 5
-                ' and edited from row 7 gives 3, 4, ...; row 1 holds the value of the range's
-                ' first column.
-                v(0, i) = r1 - oFld.Rng.r1 + i + 1
-                v(1, i) = vData(i + 1, 1)
-            Next
-
-            curV = v
-        ElseIf ((oTab.Style = CESEnum_TabStyle.ESTabStyle_HorVer OrElse (oTab.Style = CESEnum_TabStyle.ESTabStyle_MultiHorVer AndAlso oFld.headMark = 2))) Then
-
-            oRng.SetRng(oFld.Rng.r1, c1, oFld.Rng.r2, c2, oTab.SheetId)
-
-            Dim n As Object
-            Dim vData As Object = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1, oRng.r2, oRng.c2)
-            n = vData.GetLength(1)
-
-            Dim i As Integer
-            Dim v(1, n - 1) As Object
-
-            For i = 0 To n - 1
-                ' This is the transposed form of the horizontal case: record indexes count columns
-                ' from the field's c1.
-                v(0, i) = c1 - oFld.Rng.c1 + i + 1
-                v(1, i) = vData(1, i + 1)
-            Next
-            curV = v
-
-        ElseIf oTab.Style = CESEnum_TabStyle.ESTabStyle_MultiHorVer Then
-            oRng.SetRng(r1, c1, r2, c2, oTab.SheetId)
-
-            Dim n As Integer
-            Dim r, c As Integer
-            Dim vData As Object = m_oOperator.getValue2(oRng.sheetIdx, oRng.r1, oRng.c1, oRng.r2, oRng.c2)
-            r = vData.GetLength(0)
-            c = vData.GetLength(1)
-            n = r * c
-
-            Dim j As Integer, i As Integer, k As Integer
-            ' Rows 0-2 hold relative row, relative column and value, filled row by row. A 2x3
-            ' range gives n = 6 entries.
-            Dim v(2, n - 1) As Object
-
-            k = 0
-            For i = 0 To r - 1
-                For j = 0 To c - 1
-                    v(0, k) = r1 - oFld.Rng.r1 + i + 1
-                    v(1, k) = c1 - oFld.Rng.c1 + j + 1
-                    v(2, k) = vData(i + 1, j + 1)
-                    k += 1
-                Next
-            Next
-
-            curV = v
-
-        End If
-
-        Dim oUpd As New XlCaseBook.tUpdInfo()
-        oUpd.UpdOp = EnumUpdOp.UpdVal
-        oUpd.Rng = oRng
-        oUpd.Val = curV
-        oUpd.Bt = oFld.BaseType
-        oUpd.tSty = oTab.Style
-        oUpd.fId = oFld.fldId
-        ' The update is locked when LockSyncData is set or the top-left cell is locked.
-        oUpd.Lock = If(LockSyncData OrElse m_oOperator.GetCellLock(oRng.sheetIdx, oRng.r1, oRng.c1) = True, True, False)
-
-        m_oUpdStack.Add(oUpd)
-
-    End Sub
 
     Friend Sub SheetChange(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByVal isSingleCell As Boolean)
 
@@ -282,67 +177,6 @@ Partial Friend Class XlCaseBook
 
     End Sub
     ''' <summary>
-    ''' The whole check is best effort: any error is swallowed, and the edit continues.
-    ''' </summary>
-    Private Sub CheckIgnoreChar(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, ByVal isSingleCell As Boolean)
-        Try
-            Dim oTab As XlTable = Nothing, oFld As XlField = Nothing, tabSty As CESEnum_TabStyle = CESEnum_TabStyle.ESTabStyle_Ver
-            If Not CheckCellInFld(sheetId, r1, c1, r1, c1, oFld, tabSty, oTab) Then Exit Sub
-            Dim bHasValAndDisabled As Boolean = If(oFld Is Nothing, False, oFld.Status)
-            If Not bHasValAndDisabled Then Exit Sub
-            If isSingleCell Then
-                '获取文本的ignorechar值，然后设置cell的值
-                IgnoreChar(oFld, sheetId, r1, c1)
-            Else
-                Dim nStartR As Integer, nEndR As Integer, nStartC As Integer, nEndC As Integer
-                nStartR = r1
-                nEndR = r2
-                nStartC = c1
-                nEndC = c2
-                'foreach cell, get triggered
-                Dim i As Integer, j As Integer
-                ' On multi-cell edits each cell is checked on its own. Cells outside a field, or
-                ' whose field Status is False, are skipped.
-                For i = nStartR To nEndR
-                    For j = nStartC To nEndC
-                        If CheckCellInFld(sheetId, i, j, i, j, oFld, tabSty, oTab) Then
-                            bHasValAndDisabled = If(oFld Is Nothing, False, oFld.Status)
-                            If Not bHasValAndDisabled Then Continue For
-                            '获取文本的ignorechar值，然后设置cell的值
-                            IgnoreChar(oFld, sheetId, i, j)
-                        End If
-                    Next
-                Next
-            End If
-        Catch
-
-        End Try
-    End Sub
-    ''' <summary>
-    ''' IgnoreChar is a comma list. The tokens CHAR(10) and CHAR(32), in any case, remove line feeds
-    ''' and spaces. Any other token is removed literally, so a comma itself cannot be listed.
-    ''' </summary>
-    Private Sub IgnoreChar(ByVal fld As XlField, ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer)
-        If String.IsNullOrEmpty(fld.IgnoreChar) Then Return
-        Dim itemvalue As Object = m_oOperator.getValue2(sheetId, r1, c1)
-        Dim oldvalue As Object = itemvalue
-        Dim ss() As String = fld.IgnoreChar.Split(",")
-        Dim s As String
-        For Each s In ss
-            If s.ToUpper = "CHAR(10)" Then
-                itemvalue = itemvalue.ToString.Replace(vbLf, "")
-            ElseIf s.ToUpper = "CHAR(32)" Then
-                itemvalue = itemvalue.ToString.Replace(" ", "")
-            Else
-                itemvalue = itemvalue.ToString.Replace(s, "")
-            End If
-        Next
-        ' The cell is written only when stripping changed the value.
-        If oldvalue <> itemvalue Then
-            m_oOperator.setValue2(sheetId, r1, c1, itemvalue)
-        End If
-    End Sub
-    ''' <summary>
     ''' The order is fixed: rules, then auto IDs with the rules triggered on those fields, then
     ''' barcodes. The book is unprotected at most once. It is re-protected in Finally only if this
     ''' call unprotected it.
@@ -391,20 +225,6 @@ Partial Friend Class XlCaseBook
         End Try
     End Sub
 
-    ''' <summary>
-    ''' This is the batch counterpart of SheetChange. It runs without a manual-fill range, so no
-    ''' range is used to find a destination table.
-    ''' </summary>
-    Sub FldsChanged(ByVal xlFlds As List(Of XlField))
-        Dim hTabs As New Dictionary(Of String, String), tabAutoId As String = ""
-        Dim hBarcodeTabs As New Dictionary(Of String, String), tabBarcode As String = ""
-        For Each f As XlField In xlFlds
-            Dim oTab As XlTable = f.Parent
-            GetTriggerObjs(oTab.LocalName, f, hTabs, tabAutoId, hBarcodeTabs, tabBarcode)
-        Next
-        CreTriggerObjs(hTabs, tabAutoId, hBarcodeTabs, tabBarcode, False, Nothing, True)
-
-    End Sub
 
     ''' <summary>
     ''' Table names are appended to autoIdTabs and barcodeTabs. Field lists are merged into hTabs

@@ -176,50 +176,6 @@ EH1:
         ' protection are restored.
         Resume EH
     End Sub
-    ''' <summary>
-    ''' 获得某个操作能填充的最大值
-    ''' </summary>
-    ''' <param name="fillDirect">
-    ''' 向右填充时:
-    '''     命令行扩展------------------不允许(-1)
-    '''     非扩展:  fillMaxNum=RecNum-vcn+1----可以
-    ''' 向下填充时
-    '''     命令行扩展------------------允许扩展
-    '''     非扩展，允许扩展向右扩展----直接调用fill非扩展,允许(-1)
-    '''     非扩展，ecp命令行非向右扩展
-    ''' </param>
-    ''' <remarks></remarks>
-    Public Function GetMaxFillNum(Optional ByVal fillDirect As CesEnum_FillDirect = CesEnum_FillDirect.fdNone) As Integer
-        Dim vcn As Integer, vrn As Integer
-        Dim f As XlField = m_oActF
-        Dim t As XlTable = m_oActT
-        GetRnCn_(f, t.Style, ActiveRng.r1, ActiveRng.c1, vrn, vcn)
-
-        ' AndAlso binds tighter than OrElse, so this reads (ESNr and not extending down) or (ESNc
-        ' and not extending right).
-        If t.Style = CESEnum_TabStyle.ESNr _
-            AndAlso t.ExtDownward = False _
-            OrElse t.Style = CESEnum_TabStyle.ESNc AndAlso t.ExtRightward = False Then
-            ' Slots left from the active record to the end. Example: RecNum 10, active record 4
-            ' gives 7.
-            GetMaxFillNum = t.RecNum - vrn + 1
-        Else
-            If t.Style = CESEnum_TabStyle.ESNrc Then
-                If fillDirect = CesEnum_FillDirect.fdRight AndAlso t.ExtRightward = False Then
-                    '检查是否到达右边界的限制
-                    GetMaxFillNum = (t.Rng.c2 - t.Rng.c1 + 1) - vcn + 1
-                ElseIf fillDirect = CesEnum_FillDirect.fdNone AndAlso t.ExtDownward = False Then
-                    '向下扩展的命令行，不可以使用
-                    GetMaxFillNum = (t.Rng.r2 - t.Rng.r1 + 1) - vrn + 1
-                Else
-                    ' -1 means no limit, because the table can extend in that direction.
-                    GetMaxFillNum = -1
-                End If
-            Else
-                GetMaxFillNum = -1
-            End If
-        End If
-    End Function
 
     Private Sub FillFld_insIntoLocalDB_(ByRef t As XlTable, ByRef arrFlds() As String, ByRef arrV As Object, ByVal rn As Integer, Optional ByVal cn As Integer = 0, Optional ByVal fillDirect As CesEnum_FillDirect = CesEnum_FillDirect.fdNone)
         '-------------------------------------------------------------------------

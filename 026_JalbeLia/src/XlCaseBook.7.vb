@@ -13,7 +13,6 @@ Imports CTimer = System.Timers.Timer
 Partial Friend Class XlCaseBook
     Inherits XlBook
 
-    Private Const cstBase64Desc As String = "Base64Code"
 
 #Region "fill lookup '_esCase' by fldId"
     Private Sub FldVal_2_xlCell_(ByRef f As XlField, ByVal dba As CLDBCommon.IDBAccessor, _
@@ -426,44 +425,4 @@ lab_showNormal:
         End Using
     End Sub
 
-    Private Sub Rule_refreshPicOrLink_ReOrd(ByVal t As XlTable, ByVal f As XlField, ByVal arrVals As Object(,), ByVal startRn As Integer)
-        Dim sql As String, rowId As Integer, rnReOrd As Integer, cnReOrd As Integer, strPosition As String
-        Dim tabName As String, ds As CLDBCommon.IESRecordset, Rids As New Dictionary(Of String, String)
-        Dim p As New CLDBCommon.cESParams
-        p.SetText(0, "kk", m_sKk)
-        tabName = IIf(f.BaseType = CESEnum_BaseType.fpic, "case_pic", "case_link")
-        sql = "select  _ROWID_ as rowId,r,c,path from  " & tabName & " where kk = ? and rtfId = " & f.fldId & " "
-        ds = m_oDbaLocal.ExecQuery(sql, p)
-
-        ' The position map is built before any update, so later lookups still see the old
-        ' positions after earlier rows have moved. A duplicate r_c pair makes Add throw.
-        While Not ds.eof
-            Rids.Add(ds.fields("r") & "_" & ds.fields("c"), ds.fields("rowId"))
-            ds.MoveNext()
-        End While
-        ds.Close()
-        For i As Integer = 0 To UBound(arrVals, 2)
-            rnReOrd = f.Rng.r1
-            cnReOrd = f.Rng.c1
-            rowId = arrVals(0, i)
-            strPosition = ""
-            If t.Style = CESEnum_TabStyle.arow Then
-                rnReOrd = rnReOrd + i
-                ' The lookup holds each item's old position and the item moves to slot i. For
-                ' example, with r1=4, i=2 and rowId=5, the record stored at row 8 moves to row 6.
-                ' Columns work the same way for tcol.
-                strPosition = f.Rng.r1 + rowId - 1 & "_" & cnReOrd
-            ElseIf t.Style = CESEnum_TabStyle.tcol Then
-                cnReOrd = cnReOrd + i
-                strPosition = rnReOrd & "_" & f.Rng.c1 + rowId - 1
-            End If
-
-            ' For styles other than arow and tcol, strPosition stays empty and matches nothing, so
-            ' no row is updated.
-            If Rids.ContainsKey(strPosition) Then
-                sql = "update " & tabName & " set r=" & rnReOrd & " ,c=" & cnReOrd & ", state=1 where kk=? and rtfId=" & f.fldId & " and rowId = " & Rids(strPosition)
-                m_oDbaLocal.ExecSql(sql, p)
-            End If
-        Next
-    End Sub
 End Class

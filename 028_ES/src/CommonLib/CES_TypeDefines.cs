@@ -387,7 +387,8 @@ namespace CommonLib
     public enum CesEnum_FillDirect
     {
         Default,          // 方向同系统配置
-        CrossRight        // 强制向右
+        CrossRight,       // 强制向右
+        fdNone = Default, fdRight = CrossRight, // XlCaseBook's spellings
     }
 
     // 视图定义类型
