@@ -14,6 +14,11 @@ Public Class ErrorControl
         Return True
     End Function
 
+    ''' <summary>The case book's and facade's form: the Excel window first, then the number (026's copy holds it too).</summary>
+    Public Shared Function EchoError(hwnd As Integer, errNumber As Integer, Optional errDesc As String = "", Optional errSource As String = "", Optional notLogout As Boolean = True, Optional isTopMost As Boolean = False) As Boolean
+        Return EchoError(errNumber, errDesc, errSource, notLogout, hwnd)
+    End Function
+
     Public Shared Sub EchoError(obj As ICesError, Optional hwnd As Integer = 0)
         EchoError(obj.ErrNumber, obj.ErrDescription, obj.Source, True, hwnd)
     End Sub

@@ -386,6 +386,8 @@ End Class
 Friend NotInheritable Class PubConst
     Public Const sFlag3 As String = ","
     Public Const sFlag4 As String = ","
+    ''' <summary>The extension of an ID card's photo, named by the time it was read (the facade's info collection).</summary>
+    Public Const TimeNumAppend As String = ".jpg"
 End Class
 
 ''' <summary>The delegates the dialogs hand to BeginInvoke (frmDgn_TmpSave).</summary>
@@ -417,6 +419,8 @@ Namespace Global.ESBasic
     ''' <summary>The separators the template properties' unit picker splits its record by (frmDgn_TmpProp.5:
     ''' "id~name;id~name…", as its comment gives it).</summary>
     Friend NotInheritable Class Constants
+        ''' <summary>The case book's mark before a drop-down list that holds date-like numbers.</summary>
+        Friend Const cBlank As String = " "
         Friend NotInheritable Class SplitChar
             Friend Const ItemSplitChar As String = "~"
         End Class

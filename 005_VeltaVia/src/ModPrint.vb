@@ -57,6 +57,13 @@ Enum esPropName
     PropName_Orientation = eOrientation
     PropName_PaperWidth = ePaperWidth
     PropName_PaperHeight = ePaperHeight
+    ' The facade's page set-up (CveltaVia.10): the paper by its number, and the title rows and print quality, which
+    ' no dialog writes yet (read as empty).
+    ePrptPaperSize = ePaperNo
+    ePrintTitleRows = 29
+    PrintQuality = 30
+    ' The case book's print (XlCaseBook.25): a sheet's tables that print no new record
+    eNotNewRcTab = 31
 End Enum
 ''' <summary>The separator of the four margins ("10|20|10|20", as ESBasePrint reads them).</summary>
 Class esDelimiter
@@ -142,7 +149,7 @@ Public Const cstEsPrintPropName As String = "PageHeader|PageFooter|Margin|Orient
                                             "PaperSize|PaperWidth|PaperHeight|PaperSizeUnit|" & _
                                             "Overprint|PrintFlds|NotPrint_rngType|FldsNotPrint|" & _
                                             "ComputerName|PaperName|FooterFixed|RptFooterFixed|" & _
-                                            "RefreshHeight|FitToPagesWide|FitToPagesTall"
+                                            "RefreshHeight|FitToPagesWide|FitToPagesTall|PrintTitleRows|PrintQuality|NotNewRcTab"
 
 ''' <summary>
 ''' Indexed by esPropName, so the name order must match the enum order: ePaperNo = 14 maps to

@@ -535,7 +535,7 @@ SaveErrorHandler:
   For i = 0 To UBound(openInfoAfterSaves)
    openfiles = Split(openInfoAfterSaves(i), ",")
    ' Invoke runs Opencase_ on the form's UI thread, once per entry.
-   Me.Invoke(New System.Threading.SendOrPostCallback(AddressOf Me.Opencase_), Nothing, False)
+   Me.Invoke(New System.Threading.SendOrPostCallback(AddressOf Me.Opencase_), openfiles, False)
   Next
 
  End Sub

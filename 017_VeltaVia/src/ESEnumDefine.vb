@@ -76,6 +76,54 @@ Public Enum CESEnum_TabStyle
     ''' <summary>XlCaseBook.Xl_getFldValue2Arr_'s default: no style given (0, what an unassigned style holds).</summary>
     cstTsNone = 0
 
+    ''' <summary>The case book's other names (026's pieces), each by what its callers do: a fixed table, one extending down
+    ''' (its fields in columns, head mark 1), one extending right (head mark 2), a cross table.</summary>
+    ESTabStyle_Ver = simple
+    esFormTabRC = simple
+    ES_TAB_FIX = simple
+    cstTsFixed = simple
+    TABSTYLE_VERT = simple
+    E_TS_UniqueRow = simple
+    ESNr = byRow
+    ESTabStyle_Hor = byRow
+    XlTableStyle_Row = byRow
+    TABSTYLE_HORZ = byRow
+    CESRowTab = byRow
+    TabStyle_Col = byRow
+    esFormTabR = byRow
+    cstTsRowFill = byRow
+    arow = byRow
+    ES_TAB_ROW = byRow
+    Col = byRow
+    E_TS_Horizontal = byRow
+    horizontal = byRow
+    TABSTYLE_VERTICAL = byRow
+    s_row = byRow
+    TABSTYLE_HORIZONTAL = byCol
+    s_col = byCol
+    CESFreeTab = simple
+    ESNc = byCol
+    ESTabStyle_HorVer = byCol
+    XlTableStyle_Col = byCol
+    TABSTYLE_CHK = byCol
+    CESColTab = byCol
+    TabStyle_Row = byCol
+    esFormTabC = byCol
+    cstTsColFill = byCol
+    tcol = byCol
+    ES_TAB_COL = byCol
+    Row = byCol
+    E_TS_Vertical = byCol
+    vertical = byCol
+    ESNrc = cross
+    ESTabStyle_MultiHorVer = cross
+    XlTableStyle_Multi = cross
+    esFormTabRC_R = cross
+    cstTsRngMatchMerge = cross
+    E_TS_crosstab = cross
+
+    ''' <summary>A combined table, which InitTables_ makes no XlTable of (no table of this version has it).</summary>
+    EST_Combine = 5
 End Enum
 
 ''' <summary>
@@ -134,6 +182,14 @@ Public Enum CESxlEnum_ctlType
 
     '2019/04/07 电子签章
     eXlSignature = 13
+    ''' <summary>The case book's names (XlCaseBook.Xl_getCtlType_): a check box for a boolean, the date or time pop-up,
+    ''' the signature, the tree, the general cell.</summary>
+    E_CTL_Cb = 14
+    E_CTL_DatePopup = eXlDate
+    E_CTL_Clock = eXlDate
+    E_CTL_SignPicture = eXlSignature
+    E_CTL_Tv = eXlTree
+    E_CTL_Default = eXlGeneral
 End Enum
 
 #Region "与Dm相关"

@@ -1,4 +1,5 @@
 Option Compare Text
+Imports System.Xml
 
 Imports System.Windows.Forms
 Imports ESBasic
@@ -317,7 +318,7 @@ Private Sub Rule_ApplyU(ByVal upd As cRuleBase, ByVal fst As Boolean, ByRef open
                 m_oOperator.CloseBook(True, False, "")
             Else
                 Dim sf As ESCasePic = New ESCasePic
-                sf.Connect(modESXlMain.g_newConnState, "", "")
+                sf.Connect(g_newConnState, "", "")
                 sf.SaveRcFile_(RtId, RcId, innerBkPath)
                 If insDt.AttPdf AndAlso SpireHelper.SpireHelper.HasBindKey = False Then '生成PDF
                     m_oOperator.openBook(sKKWkDir, innerBkPath, CESEnum_BookType.BkCase)

@@ -3,6 +3,7 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Xml
+Imports EsBarcode
 Imports CLDBCommon.ModDBA
 
 Partial Friend Class XlCaseBook
@@ -528,12 +529,12 @@ Partial Friend Class XlCaseBook
     ''' <param name="path">路径</param>
     ''' <param name="picOrLink">可能期望的插入图片或链接的类型</param>
     Friend Sub AddPictureOrLink(ByVal path As String, ByVal picOrLink As CESEnum_PicOrLink, ByVal fileSizeLimit As String,
-                                ByVal autoCompress As Boolean)
+                                Optional ByVal autoCompress As Boolean = False)
         Dim res() As String = path.Split("|")
         Dim length = res.Length
         ' A single file, or a multi-value field, takes the whole string in one call at the active
         ' cell.
-        If length = 1 OrElse m_oActF.IsMulti() Then
+        If length = 1 OrElse m_oActF.IsMulti Then
             If picOrLink = CESEnum_PicOrLink.PICORLINK_Pic Then
                 AddPicture(path, 0, 0, 0, fileSizeLimit, autoCompress)
             Else

@@ -1,4 +1,5 @@
 Option Compare Text
+Imports System.Text.RegularExpressions
 Imports System.Runtime.InteropServices
 
 Partial Friend Class XlCaseBook

@@ -13,144 +13,213 @@ Partial Friend Class XlCaseBook
 #End Region
 
 #Region "方法"
-    Private Function Show_Pic_(Optional ByVal onFstShow As Boolean = False, Optional ByVal removePic As Boolean = False, Optional ByVal needValidSign As Boolean = False) As Boolean
-        Dim sSQL As String, iYse As Integer, iXva As Integer
-        Dim dRepeat As New Dictionary(Of String, String)
-        Dim dTmp As New Dictionary(Of String, String)
-        Dim sRG As String = "", sErrMsg As String = ""
-        Dim rngPic As New XlRng
-        Dim oParam As New cESParams
-        oParam.SetText(0, ESSQL60165, m_sKk)
-        Dim rs As IESRecordset = m_oDbaLocal.ExecQuery(ESSQL60167, oParam)
-        Using rs
-            If Not rs.eof Then
-                ' On a first show with SaveFile set, existing pictures are cleared before they are
-                ' placed again. This happens only when cached rows exist.
-                If onFstShow And m_oTmpProp.SaveFile Then
-                    Call m_oOperator.ClearOutPic()
-                End If
-                Dim objParam As New cESParams
-                Dim sBarcodeText As String = ""
-                Dim dStds2d As New Dictionary(Of String, ESStd2dBarCode)
-                Dim objStd2param As New cESParams
-                Dim rs2 As IESRecordset = Nothing
+    Private Function Show_Pic_(Optional ByVal onFstShow As Boolean = False,
+                               Optional ByVal removePic As Boolean = False, Optional ByVal needValidSign As Boolean = False,
+                               Optional ByVal barcode As Boolean = False,
+                               Optional ByVal triggerRule As Boolean = True) As Boolean
+        Dim s As String
+        Dim picName As String
+        Dim iR, iC, iW, iH As Integer
+        Dim bHaveThumbnail As Boolean
+        Dim iSh As Integer, rtfId As Integer, rowId As String
+        Dim hTabs As New Dictionary(Of String, String)
+        Dim hBarcodeTabs As New Dictionary(Of String, String)
+        Dim tabs As String = ""
+        Dim barcodeTabs As String = ""
+        Dim fldRng As New XlRng
+        Dim params As New cESParams
+        Dim rs1 As IESRecordset
+        Dim oFld As XlField
+        Dim oT As XlTable
+        Dim needSetRange As Boolean
+        Dim bVisible As Boolean
+        Dim sPath As String
 
-                Do Until rs.eof
-                    Dim iSh As Integer = rs.fields(0), iR As Integer = rs.fields(1), iC As Integer = rs.fields(2), iPath As Integer = rs.fields(3), sRTFIdIndex As String = rs.fields("sPath")
-                    Dim bVisible As Boolean = rs.fields("state")
-                    Dim sPath As String
-                    ' Visible rows show the current barcode text, and hidden rows show the old
-                    ' text.
-                    If bVisible Then
-                        sPath = rs.fields("sBarcodeText")
-                    Else
-                        sPath = rs.fields("oldText")
-                    End If
+        params.SetText(0, "kk", m_sKk, False, False, Nothing)
+        Using rs As IESRecordset = m_oDbaLocal.ExecQuery(
+            "select sh,r,c,path,haveThumbnail,thumbnailPath,rtfId,_ROWID_ as rowId from case_pic where kk=? and state=1",
+            params, Nothing)
+            If rs.eof Then GoTo L1
 
-                    ' Rows with row 0 or an empty path are skipped.
-                    If iR > 0 AndAlso Len(sPath) Then
-                        ' A path id of 0 is looked up by sheet, row and column. It stays 0 when no
-                        ' row matches.
-                        If iPath = 0 Then
-                            objParam.Clear()
-                            objParam.SetText(0, ESSQL60168, m_sRtId)
-                            objParam.SetInt(1, ESSQL60169, iSh)
-                            objParam.SetInt(2, ESSQL60170, iR)
-                            objParam.SetInt(3, ESSQL60171, iC)
-
-                            sSQL = ESSQL60172
-                            rs2 = m_oDbaLocal.ExecQuery(sSQL, objParam)
-                            Using rs2
-                                If Not rs2.eof Then
-                                    iPath = rs2.fields(0)
-                                End If
-                            End Using
-                        End If
-                        Dim tabfld As XlField = m_oXlTabs.GetFld(iPath)
-                        If tabfld Is Nothing Then
-                            ' Jumping to ContinueDo still reaches MoveNext, so skipped rows do not
-                            ' stall the loop.
-                            GoTo ContinueDo
-                        End If
-                        If tabfld.BaseType = CESEnum_BaseType.PicO Then
-                            '现普通表
-                            Dim bChanged As Boolean = False
-                            Dim yTab As XlTable = tabfld.Parent
-                            '普通表自动获取定位单元格
-                            If yTab.Style = CESEnum_TabStyle.simple AndAlso (Not iR = tabfld.Rng.r1 Or Not iC = tabfld.Rng.c1) Then
-                                iR = tabfld.Rng.r1
-                                iC = tabfld.Rng.c1
-                                bChanged = True
-                            End If
-                            ' A signature that fails validation is not placed. Its table's field
-                            ' data is shown instead.
-                            If needValidSign AndAlso tabfld.StdType = CESEnum_StdType.Sign AndAlso Not ValidSign_("v1-sign-" & tabfld.fldId.ToString) Then
-                                ShowDataOnFlds("m" & yTab.TabId & "f" & tabfld.fldId.ToString, True, False)
-                            Else
-                                If iR Then
-                                    ' Barcodes are decoded only on later shows, never on the
-                                    ' first. Only decoded cells widen rngPic, which later goes to
-                                    ' CreTriggerObjs.
-                                    If onFstShow = False AndAlso CheckDecodeFld(tabfld) Then
-                                        If Not DecodeBarcode(sPath, iR, iC, tabfld, dStds2d, dRepeat, sRG, dTmp, sErrMsg, "") Then
-                                            GoTo ContinueDo
-                                        End If
-                                        ' rngPic grows to cover every decoded cell on the first
-                                        ' sheet seen. Cells on other sheets do not extend it.
-                                        ' After (3,2) and then (5,7), r1 and c1 stay 3 and 2, and
-                                        ' r2 and c2 become at least 5 and 7.
-                                        If rngPic.r1 = 0 Then
-                                            rngPic.SetRng(iR, iC, , , tabfld.sheetId)
-                                        ElseIf tabfld.sheetId = rngPic.sheetIdx Then
-                                            With rngPic
-                                                .r1 = Min(.r1, iR)
-                                                .c1 = Min(.c1, iC)
-                                                .r2 = Max(.r2, iR)
-                                                .c2 = Max(.c2, iC)
-                                            End With
-                                        End If
-                                    End If
-                                    '插入图片
-                                    Dim bVisible1 As Boolean = CheckFldVisible(iPath)
-                                    Dim bIsStamp As Boolean = False
-                                    If tabfld.StdType = CESEnum_StdType.Stamp Then
-                                        bIsStamp = True
-                                    End If
-                                    Call m_oOperator.ShowPicBase(iSh, iR, iC, sPath, sBarcodeText, bVisible1, bIsStamp, tabfld.fld2dBarcodeType)
-
-                                    ' With removePic set, the path is queued in m_oClearFiles.
-                                    If removePic Then
-                                        m_oClearFiles.Add(sPath)
-                                    End If
-                                    ' iYse and iXva are written to the cache as they stand after
-                                    ' this call.
-                                    Call m_oOperator.InsPicture(iSh, iR, iC, iYse, iXva)
-                                    sSQL = ESSQL60173
-                                    If bChanged Then
-                                        sSQL &= ESSQL60174 & iR & ESSQL60175 & iC
-                                    End If
-                                    sSQL &= ESSQL60176
-                                    objStd2param.SetText(0, ESSQL60178, sBarcodeText)
-                                    objStd2param.SetInt(1, ESSQL60179, iYse)
-                                    objStd2param.SetInt(2, ESSQL60180, iXva)
-                                    objStd2param.SetText(3, ESSQL60181, m_sKk)
-                                    objStd2param.SetText(4, ESSQL60182, sRTFIdIndex)
-                                End If
-                            End If
-                        End If
-                    End If
-ContinueDo:
-                    rs.MoveNext()
-                Loop
-                m_oDbaLocal.ExecSql(sSQL, objStd2param)
+            ' On the first show of a saved file, pictures already on the sheet are removed first
+            ' so they are not drawn twice.
+            If onFstShow And m_oTmpProp.SaveFile Then
+                m_oOperator.deletePics()
             End If
+
+            Dim params1 As New cESParams
+            picName = ""
+            Dim barcodes As New Dictionary(Of String, ESStd2dBarCode)
+            Dim paramsPic As New cESParams
+            rs1 = Nothing
+
+            Do Until rs.eof
+                iSh = rs.fields("sh")
+                iR = rs.fields("r")
+                iC = rs.fields("c")
+                rtfId = rs.fields("rtfId")
+                rowId = rs.fields("rowId")
+                ' A thumbnail, when present, is shown instead of the full file.
+                bHaveThumbnail = rs.fields("haveThumbnail")
+                If bHaveThumbnail Then
+                    sPath = rs.fields("thumbnailPath")
+                Else
+                    sPath = rs.fields("path")
+                End If
+                ' Rows without a position or a path are skipped here; the cleanup after the loop
+                ' deletes them.
+                If iR <= 0 Then GoTo continueFor
+
+                If Len(sPath) = 0 Then GoTo continueFor
+
+                ' A rtfId of 0 is looked up by which template field contains the cell; if nothing
+                ' matches, it stays 0 and GetFld below decides.
+                If rtfId = 0 Then
+                    params1.Clear()
+                    params1.SetText(0, "rtId", m_sRtId, False, False, Nothing)
+                    params1.SetInt(1, "sh", iSh, False, Nothing)
+                    params1.SetInt(2, "r", iR, False, Nothing)
+                    params1.SetInt(3, "c", iC, False, Nothing)
+                    '只有老模板时才使用此SQL取rtfId,新模板不需要此操作
+                    s = "select rtfId from ES_v_rtfs where rtId=? and sheetId=? and ? between RF and RT and ? between CF and CT "
+                    rs1 = m_oDbaLocal.ExecQuery(s, params1, Nothing)
+
+                    Using rs1
+                        If Not rs1.eof Then
+                            rtfId = rs1.fields(0)
+                        End If
+                    End Using
+                End If
+
+                oFld = m_oXlTabs.GetFld(rtfId)
+
+                If oFld Is Nothing Then
+                    GoTo continueFor
+                End If
+
+                If oFld.BaseType <> CESEnum_BaseType.xdbPicture Then GoTo continueFor
+
+                needSetRange = False
+                oT = oFld.Parent
+
+                ' In vertical tables the field range is authoritative; needSetRange writes the
+                ' corrected cell back into case_pic.
+                If oT.Style = CESEnum_TabStyle.TABSTYLE_VERT Then
+
+                    '纵表时, 图片信息要以字段的Rng为准
+                    If iR <> oFld.Rng.r1 Or iC <> oFld.Rng.c1 Then
+                        iR = oFld.Rng.r1
+                        iC = oFld.Rng.c1
+
+                        '跟成行的SQL一起用
+                        needSetRange = True
+                    End If
+                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ OrElse
+                        oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
+
+                    ' And binds tighter than Or, so this runs for every barcode call but for
+                    ' signatures only after the first show. The stored cell is moved by the gap
+                    ' between the template field origin and the field's current origin. For
+                    ' example, iR=6, Rf=5 and r1=8 gives 6-(5-8)=9.
+                    If barcode OrElse oFld.isSignature AndAlso Not onFstShow Then
+                        Dim oRtf As ESRtField = m_oTabs.FindFld(rtfId)
+                        If oRtf.Rf <> oFld.Rng.r1 OrElse oRtf.Cf <> oFld.Rng.c1 Then
+                            iR = iR - (oRtf.Rf - oFld.Rng.r1)
+                            iC = iC - (oRtf.Cf - oFld.Rng.c1)
+
+                            '跟成行的SQL一起用
+                            needSetRange = True
+                        End If
+                    End If
+
+                End If
+
+                '加载数据时验证签章
+                If needValidSign AndAlso oFld.StdType = CESEnum_StdType.xdbSign AndAlso Not ValidSign_("F" & oFld.fldId.ToString()) Then
+
+                    Call Me.ShowDataOnFlds("T" & CType(oT.TabId, String) & ":F" & oFld.fldId.ToString(), True, False)
+                    GoTo continueFor
+                End If
+
+                ' A shift above can still leave row 0.
+                If iR = 0 Then GoTo continueFor
+
+                '加载数据时解析条码
+                If Not onFstShow AndAlso Me.CheckDecodeFld(oFld) Then
+                    If Not Me.DecodeBarcode(sPath, iR, iC, oFld, barcodes, hTabs, tabs, hBarcodeTabs, barcodeTabs, "") Then
+                        GoTo continueFor
+                    End If
+
+                    ' fldRng grows into the bounding box of decoded cells. r1=0 means unset, and
+                    ' only cells on the first decoded sheet extend it.
+                    If fldRng.r1 = 0 Then
+                        fldRng.SetRng(iR, iC, -1, -1, oFld.sheetId)
+                    ElseIf oFld.sheetId = fldRng.sheetIdx Then
+                        With fldRng
+                            .r1 = ModESClient.Min(.r1, iR)
+                            .c1 = ModESClient.Min(.c1, iC)
+                            .r2 = ModESClient.Max(.r2, iR)
+                            .c2 = ModESClient.Max(.c2, iC)
+                        End With
+                    End If
+                End If
+
+                bVisible = CheckFldVisible(rtfId)
+
+                Dim needCompress As Boolean = False
+                If oFld.StdType = CESEnum_StdType.xdbExcel Then
+                    needCompress = True
+                End If
+
+                ' On the first show the files are already current, so only the watch is
+                ' registered.
+                If Not onFstShow Then
+                    FileChange(oFld, iSh, iR, iC, sPath, "")
+                End If
+                AddFileWatch(oFld, sPath)
+
+                ' The last flag is False only for signature fields.
+                If m_oOperator.AddPicture(iSh, iR, iC, sPath, picName, bVisible, needCompress, oFld.fld2dBarcodeType,
+                                          Not (oFld.StdType = CESEnum_StdType.xdbSign), iW, iH) Then
+
+                End If
+
+                If removePic Then
+                    m_oClearFiles.Add(sPath)
+                End If
+
+                s = "update case_pic set name=?,w=?,h=?"
+                ' iR and iC are Integers, so concatenating them needs no quoting.
+                If needSetRange Then
+                    s &= ",r = " & iR & ",c = " & iC
+                End If
+
+                s &= " where kk=? and rowid=?"
+                paramsPic.SetText(0, "name", picName, False, False, Nothing)
+                paramsPic.SetInt(1, "w", iW, False, Nothing)
+                paramsPic.SetInt(2, "h", iH, False, Nothing)
+                paramsPic.SetText(3, "kk", m_sKk, False, False, Nothing)
+                paramsPic.SetText(4, "ROWID", rowId, False, False, Nothing)
+                m_oDbaLocal.ExecSql(s, paramsPic, Nothing, False, Nothing)
+continueFor:
+                rs.movenext()
+            Loop
         End Using
-        ' These statements run even when no cached rows were found.
-        sSQL = ESSQL60183
-        m_oDbaLocal.ExecSql(sSQL, oParam)
-        sSQL = ESSQL60205
-        m_oDbaLocal.ExecSql(sSQL, oParam)
-        Call CreTriggerObjs(dRepeat, sRG, dTmp, sErrMsg, True, rngPic)
+L1:
+        ' Runs even when no rows were pending. It drops rows that cannot be shown (no row, or
+        ' neither path set), then marks every row of this case as shown (state 0), so the next
+        ' call only picks up newly added rows.
+        s = "delete from case_pic where kk = ? and state = 1 and (r = 0 or (path = '' and thumbnailPath = ''))"
+        m_oDbaLocal.ExecSql(s, params, Nothing, False, Nothing)
+
+        s = "update case_pic set state=0 where kk=?"
+        m_oDbaLocal.ExecSql(s, params, Nothing, False, Nothing)
+
+        ' Triggers fire even when nothing was decoded; the collections are then empty and fldRng
+        ' is unset.
+        If triggerRule Then
+            CreTriggerObjs(hTabs, tabs, hBarcodeTabs, barcodeTabs, True, fldRng, True)
+        End If
         Return True
     End Function
 

@@ -5,173 +5,165 @@ Imports CLDBCommon
 Partial Friend Class XlCaseBook
     Inherits XlBook
 
-    '-------------------------------------------------------------------------------------
-    ' 函数: 插入图片
-    ' 参数：
-    '   path：文件名(文件本身需放在c盘根目录下）
-    '   sh ,r,c ：插入的位置（定位到Excel单元）
-    '   fileSizeLimit:文件大小限制，比如XML、PDF的加载大小可能与能处理的不一样大
-    '-------------------------------------------------------------------------------------
-    Friend Sub AddPicture(path As String, Optional sh As Integer = 0, Optional r As Integer = 0,
-                        Optional c As Integer = 0, Optional fileSizeLimit As String = "")
-        Dim sSql As String
-        Dim sPicName As String = ""
-        Dim bDisable As Boolean
-        Dim fld1 As XlField = Nothing
-        '新增一个控件属性，用于记录位图大小和单元格大小的比例
-        Dim nShapLeft As Integer
-        Dim nShapTop As Integer
-        Dim barcodeAtFillId As String = ""
-
-        ' Any error is reported in errH, which then resumes at errHExit so that events and book
-        ' protection are restored.
+    Friend Sub AddPicture(path As String, Optional ByVal sh As Integer = 0, _
+                  Optional ByVal r As Integer = 0, Optional ByVal c As Integer = 0, _
+                  Optional ByVal fileSizeLimit As String = "", _
+                  Optional autoCompress As Boolean = False)
+        Dim rowId As String = ""
+        Dim picName As String = ""
+        Dim w, h, rtfId, col, row As Integer
+        Dim fCaseFld As XlField
+        Dim disabled, disProtected As Boolean
+        Dim dictBrcdVals As New Dictionary(Of String, String)
+        Dim dictVals As New Dictionary(Of String, String)
+        Dim brcdMetaBuf As String = ""
+        Dim attsBuf As String = ""
+        Dim triggers As New XlRng
+        fCaseFld = Nothing
         On Error GoTo errH
-        ' The size check reports failure through the host's ErrNumber and ErrDescription, so
-        ' re-raising lets errH show that message.
-        If Not g_oHome.CheckFileLimit(path, "图片大小", fileSizeLimit) Then
-            Err.Raise(g_oHome.ErrNumber, , g_oHome.ErrDescription)
+        If g_oHome.CheckFileLimit(path, "pic", fileSizeLimit) = False Then
+            ' Only error 55604 with autoCompress set leads to compression. Every other failed
+            ' limit check is raised as the original error.
+            If g_oHome.ErrNumber = 55604 And autoCompress Then
+                ' The copy goes to workDir\sesId\ under the source file name. Two sources with the
+                ' same file name land on the same target.
+                Dim filePath As String = g_newConnState.loginInfo.workDir & "\" & g_newConnState.loginInfo.sesId & "\" & System.IO.Path.GetFileName(path)
+                If Not CompressImage(path, filePath, fileSizeLimit, 1080) Then
+                    Err.Raise(g_oHome.errNumber, , g_oHome.ErrDescription)
+                End If
+                ' From here on, the database row, the watcher and FileChange all use the
+                ' compressed copy. The source file is no longer used.
+                path = filePath
+            Else
+                Err.Raise(g_oHome.errNumber, , g_oHome.ErrDescription)
+            End If
         End If
-        Dim bUnProtectBook As Boolean
-        ' Events are re-enabled at exit only when this call was the one that disabled them.
-        bDisable = DisableEvent()
-        '20150616：插入完图片，锁定
-        bUnProtectBook = UnProtectBook(False)
-        ' If any coordinate is zero, all three are replaced by the active cell, and the active
-        ' field is used.
+        ' The flags record whether this call changed event or protection state. EchoOff restores
+        ' only what was changed here.
+        disabled = DisableEvent()
+        disProtected = UnProtectBook()
+        ' If any of sh, r or c is 0, the active cell and the current field m_oActF are used.
         If sh = 0 Or r = 0 Or c = 0 Then
-            '定位到已有单元格
-            sh = m_oOperator.GetSheetActived
-            r = m_oOperator.GetRowActived
-            c = m_oOperator.GetColActived
-            fld1 = m_oActF
+            rtfId = m_oOperator.activeSheetId
+            row = m_oOperator.activeRow
+            col = m_oOperator.activeColumn
+            fCaseFld = m_oActF
         Else
-            ' An explicit position must resolve to a field; otherwise nothing is inserted.
-            If Not CheckCellInFld(sh, r, c, r, c, fld1, Nothing, Nothing, Nothing, Nothing, Nothing) Then
-                GoTo errHExit
+            ' CheckCellInFld sets fCaseFld to the field containing the cell.
+            If Not CheckCellInFld(sh, r, c, r, c, fCaseFld) Then GoTo EchoOff
+            rtfId = sh
+            row = r
+            col = c
+        End If
+        If fCaseFld Is Nothing Then GoTo EchoOff
+        If fCaseFld.BaseType <> CESEnum_BaseType.ESTypePic Then GoTo EchoOff
+
+
+        If CheckDecodeFld(fCaseFld) Then
+            If Not DecodeBarcode(path, row, col, fCaseFld, Nothing, dictBrcdVals, brcdMetaBuf, dictVals, attsBuf, "") Then
+                GoTo EchoOff
             End If
         End If
 
-        If fld1 Is Nothing Then
-            GoTo errHExit
+        ' The picture already in the cell is deleted before the new one is placed, so the cell
+        ' never holds two.
+        Dim bufVal As Object = m_oOperator.GetCellVal(rtfId, row, col, "")
+        If CStr(bufVal) <> "" Then
+            m_oOperator.deletePic(bufVal)
         End If
-        ' Only picture fields accept a picture.
-        If fld1.BaseType <> CESEnum_BaseType.cesPicture Then
-            GoTo errHExit
+
+        ' Any earlier row for this cell is removed first, so the insert below leaves one case_pic
+        ' row per kk/sheet/row/column.
+        Dim sqlBuf As String = "delete from case_pic where kk=? and r = ? and c = ? and sh=?"
+        Dim ps As New CLDBCommon.cESParams
+        ps.SetText(0, "kk", m_sKk)
+        ps.SetInt(1, "r", row)
+        ps.SetInt(2, "c", col)
+        ps.SetInt(3, "sh", rtfId)
+        m_oDbaLocal.ExecSql(sqlBuf, ps)
+
+
+        '设置包含二维码
+        Dim useBarCode As Boolean = False
+        If fCaseFld.StdType = CESEnum_StdType.escasepictype_2ddecode Then
+            useBarCode = True
         End If
+        If m_oOperator.AddPicture(rtfId, row, col, path, picName, True, useBarCode, fCaseFld.fld2dBarcodeType, True, w, h) Then
+            '添加共享文件的支持
+            If EnableShareDoc Then
+                PubFunc.AppItemToList(picName, m_sUpdStackPicNames, ",", False)
+            End If
+            If rowId = "" Then
+                ps = New CLDBCommon.cESParams
+                ps.SetText(0, "kk", m_sKk)
+                ps.SetText(1, "no", "")
+                ps.SetInt(2, "state", 0)
+                ps.SetText(3, "name", picName)
+                ' The type is the extension including the dot: "C:\a\b.png" gives ".png". With no
+                ' dot, InStrRev returns 0, Mid rejects a start of 0, and errH runs.
+                ps.SetText(4, "type", Mid(path, InStrRev(path, ".")))
+                ps.SetText(5, "path", path)
+                ps.SetInt(6, "rtfId", fCaseFld.fldId)
+                ps.SetInt(7, "sh", rtfId)
+                ps.SetInt(8, "r", row)
+                ps.SetInt(9, "c", col)
+                ps.SetInt(10, "w", w)
+                ps.SetInt(11, "h", h)
+                m_oDbaLocal.InsertTable("case_pic", ps)
+            Else
+                sqlBuf = "update case_pic set name=?,path=?,type=?,rtfId=?,sh=?,r=?,c=?," & _
+                        "haveThumbnail=?,thumbnailName=?,thumbnailPath=?,w=?,h=? "
+                sqlBuf = sqlBuf & ",saveInto=?,NFSFolderId=?,RelaFolder=?,PhyFileName=?,folderPath=?,Ip=?,port=?,fromNo=? "
+                sqlBuf = sqlBuf & " where kk=? and rowId=?"
+                ps = New CLDBCommon.cESParams
+                ps.SetText(0, "name", picName)
+                ps.SetText(1, "path", path)
+                ps.SetText(2, "type", Mid(path, InStrRev(path, ".")))
+                ps.SetInt(3, "rtfId", fCaseFld.fldId)
+                ps.SetInt(4, "sh", rtfId)
+                ps.SetInt(5, "r", row)
+                ps.SetInt(6, "c", col)
+                ps.SetInt(7, "haveThumbnail", 0)
+                ps.SetText(8, "thumbnailName", "")
+                ps.SetText(9, "thumbnailPath", "")
+                ps.SetInt(10, "w", w)
+                ps.SetInt(11, "h", h)
 
-        Dim oPars As cESParams
-        Dim v As Object
 
-        Dim dicParam As New Dictionary(Of String, String)
-        Dim dicParam2 As New Dictionary(Of String, String)
-        Dim key2 As String = ""
-        Dim oRng As New XlRng()
-        Dim triggerAtFillId As String = ""
-        Dim ch As XlTable
+                ps.SetInt(12, "saveInto", 0)
+                ps.SetInt(13, "NFSFolderId", 0)
+                ' cstCFENHMETAFILE is 14, so it fills the RelaFolder slot between 13 and 15.
+                ' Changing that constant shifts this parameter's index.
+                ps.SetText(cstCFENHMETAFILE, "RelaFolder", "")
+                ps.SetText(15, "PhyFileName", "")
+                ps.SetText(16, "folderPath", "")
+                ps.SetText(17, "Ip", "")
+                ps.SetInt(18, "port", 0)
+                ps.SetText(19, "fromNo", "")
 
-        '图片，如果支持自动解码，可以判断是否为二维码。如果是，自动生成二维码的图片，插入到文本内容中。并且返回内容
-        'path:需要插入的图片名称
-        '增加二维码不解码，直接插入二维码的图片功能
-        If CheckDecodeFld(fld1) Then
-            If Not DecodeBarcode(path, r, c, fld1, Nothing, dicParam, key2, dicParam2, triggerAtFillId, "") Then
-                GoTo errHExit
+                ps.SetText(20, "kk", m_sKk)
+                ps.SetText(21, "_ROWID_", rowId)
+                m_oDbaLocal.ExecSql(sqlBuf, ps)
+
             End If
         End If
-
-        '转换R,C,CR为最后的位置
-        v = m_oOperator.R(sh, r, c)
-
-        '第二调用OCX完成图片的旋转
-        If CStr(v) <> "" Then
-            m_oOperator.RotatePic(v)
-        End If
-
-        sSql = "Select SheetId,RowId From TblField Where FldId=@FldId"
-        oPars = New cESParams
-        oPars.SetText(0, "@FldId", m_sKk)
-        oPars.SetInt(1, "@RowId", r)
-        oPars.SetInt(2, "@ColId", c)
-        m_oDbaLocal.ExecSql(sSql, oPars)
-
-        Dim bIsSeal As Boolean = False
-        ' Seal fields are passed with the seal flag so they are placed as a seal.
-        If fld1.StdType = CESEnum_StdType.stdChapter Then bIsSeal = True
-
-        If m_oOperator.AddPicToBook(sh, r, c, path, sPicName, , bIsSeal, fld1.fld2dBarcodeType) Then
-            '获取图片的缩放比例
-            m_oOperator.GetPicDim(sh, r, c, nShapLeft, nShapTop)
-            If barcodeAtFillId = "" Then
-                oPars = New cESParams()
-                oPars.SetText(0, "@FldId", m_sKk)
-                oPars.SetText(1, "@BarcodeAtFillId", "")
-                oPars.SetInt(2, "@IsCodeFill", 0)
-                oPars.SetText(3, "@PicName", sPicName)
-                ' The title keeps the last backslash, for example "C:\a\b.png" gives "\b.png".
-                oPars.SetText(4, "@FormatTitle", Mid(path, InStrRev(path, "\", -1, vbTextCompare)))
-                oPars.SetText(5, "@FullPath", path)
-                oPars.SetInt(6, "@FldId", fld1.fldId)
-                oPars.SetInt(7, "@RowId", sh)
-                oPars.SetInt(8, "@ColId", r)
-                oPars.SetInt(9, "@MRowId", c)
-                oPars.SetInt(10, "@MColId", nShapLeft)
-                oPars.SetInt(11, "@MSort", nShapTop)
-                m_oDbaLocal.InsertTable("TblPicWH", oPars, Nothing, Nothing)
-            Else '如果二维码地址或条形码地址为空时，新增二维码条形码切图数据
-                'RowId  = 0 ,行号默认0
-                'MRowId = @MsgCtrl1; 图片在单元格原有的rowId
-                'MSort = case IsCodeFill then 11111 else 9999 end--二维码条形码：11111，电子印章:9999
-                'PicHId = @MSort
-                sSql = "insert into TblPicWH(FldId,BarcodeAtFillId,IsCodeFill,PicName,FormatTitle,FullPath,AddWordID,MsgAlert1,RowId,MRowId,MSort)"
-                sSql &= "SELECT @FldId, @BarcodeAtFillId,case @IsCodeFill when 1 then 1 else 0 end, @PicName, @FormatTitle,"
-                sSql &= "@FullPath,@AddWordID, @MsgAlert1,0 , @MRowId,case @IsCodeFill when 1 then 11111 else 9999 end"
-                oPars = New cESParams
-                oPars.SetText(0, "@PicName", sPicName)
-                oPars.SetText(1, "@FullPath", path)
-                oPars.SetText(2, "@FormatTitle", Mid(path, InStrRev(path, "\", -1, vbTextCompare)))
-                oPars.SetInt(3, "@FldId", fld1.fldId)
-                oPars.SetInt(4, "@SheetId", sh)
-                oPars.SetInt(5, "@RowId", r)
-                oPars.SetInt(6, "@ColId", c)
-                oPars.SetInt(7, "@PicHId", 0)
-                oPars.SetText(8, "@MsgAlert1", "")
-                oPars.SetText(9, "@MsgAlert2", "")
-                oPars.SetInt(10, "@MRowId", nShapLeft)
-                oPars.SetInt(11, "@MColId", nShapTop)
-                oPars.SetInt(12, "@IsCodeFill", 0)
-                oPars.SetInt(13, "@MsgCtrl1", 0)
-                oPars.SetText(14, "@MsgCtrl2", "")
-                oPars.SetText(15, "@MsgCtrl3", "")
-                oPars.SetText(16, "@AddTime", "")
-                oPars.SetText(17, "@Remark", "")
-                oPars.SetInt(18, "@MSort", 0)
-                oPars.SetText(19, "@AddWord", "")
-                oPars.SetText(20, "@AddWordID", m_sKk)
-                oPars.SetText(21, "@BarcodeAtFillId", barcodeAtFillId)
-                m_oDbaLocal.ExecSql(sSql, oPars, Nothing, False)
-            End If
-        End If
-
-        '绑定触发Id的方式存储
-        ch = Nothing
-        ' Trigger objects are built from the table that holds the field.
-        If Not CheckCellInFld(fld1.sheetId, r, c, r, c, fld1, CESEnum_TabStyle.simple, ch, Nothing, Nothing, Nothing) Then
-            Exit Sub
-        End If
-        '获取绑定Id的单元格对象集合（当触发滑动时，需要把相应的Trigger相关的所有都创建上。
-        Call GetTriggerObjs(ch.LocalName, fld1, dicParam, key2, dicParam2, triggerAtFillId, "")
-        ' Trigger objects are created from the parameters gathered during decoding.
-        CreTriggerObjs(dicParam, key2, dicParam2, triggerAtFillId, True, oRng)
-errHExit:
-        ' Cleanup errors are ignored so the handler is not entered again.
+        Dim RcTab As XlTable = Nothing
+        ' Triggers, the file watch and FileChange run only for cells of a free-style table.
+        If Not CheckCellInFld(fCaseFld.sheetId, row, col, row, col, fCaseFld, CESEnum_TabStyle.CESFreeTab, RcTab) Then Exit Sub
+        GetTriggerObjs(RcTab.LocalName, fCaseFld, dictBrcdVals, brcdMetaBuf, dictVals, attsBuf, "")
+        CreTriggerObjs(dictBrcdVals, brcdMetaBuf, dictVals, attsBuf, True, triggers, True)
+        AddFileWatch(fCaseFld, path)
+        FileChange(fCaseFld, rtfId, row, col, path, "")
+' On Error Resume Next keeps a failure during cleanup from re-entering errH.
+EchoOff:
         On Error Resume Next
-        If bDisable Then EnableEvent()
-        If bUnProtectBook Then ProtectBook(0)
+        If disabled Then EnableEvent()
+        If disProtected Then ProtectBook()
         Exit Sub
-
 errH:
-        ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, "XlCaseBook.AddPicture", True)
-        ' Resuming clears the error state and runs the same cleanup as a normal exit.
-        Resume errHExit
+        ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, "add pic", True, False)
+        ' Resume clears the error state and runs the same cleanup as a normal exit.
+        Resume EchoOff
     End Sub
     '-------------------------------------------------------------------------------------
     ' 函数: 获取表单连接（可能的触发表单）:与NF一样。+2012-05-08 :-去除&+增加生成的代码

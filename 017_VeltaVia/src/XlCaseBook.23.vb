@@ -501,7 +501,7 @@ errHandle:
             Dim ignoreFldInfo As String() = ignoreFlds.Split(";"c)
             Dim str As String
             For Each str In ignoreFldInfo
-                ESCore3.PubFunc.AppItemToList(str.Split(":"c)(1), ignoreFldIds, ",")
+                PubFunc.AppItemToList(str.Split(":"c)(1), ignoreFldIds, ",")
             Next
         End If
         For Each str As String In strids
@@ -510,8 +510,8 @@ errHandle:
 
             currentFld = Me.m_oXlTabs.GetFld(fieldId)
             If currentFld Is Nothing Then Continue For
-            ESCore3.PubFunc.AppItemToList("T" & tableId, tableIds)
-            ESCore3.PubFunc.AppItemToList("F" & fieldId, fldIds)
+            PubFunc.AppItemToList("T" & tableId, tableIds)
+            PubFunc.AppItemToList("F" & fieldId, fldIds)
 
         Next
         ' fldIds stays Nothing when no listed field is found, and IsNullOrEmpty catches that.
@@ -526,7 +526,7 @@ errHandle:
             If rsTemp IsNot Nothing AndAlso Not rsTemp.eof Then
                 For i = 0 To rsTemp.fieldCount - 1
                     '忽略掉地址栏中带看属性的富文本
-                    If ESCore3.PubFunc.ItemExists(rsTemp.fieldName(i), ignoreFldIds, ",") Then
+                    If PubFunc.ItemExists(rsTemp.fieldName(i), ignoreFldIds, ",") Then
                         ' Ignored fields are still returned as keys, with Nothing as the value.
                         dicRtfValue.Add(rsTemp.fieldName(i), Nothing)
                     Else

@@ -269,6 +269,39 @@ L1:
 
     End Sub
 
+    Private Sub DownWordFile(ByVal openWordFiles As String)
+        ' The folder is shared by all cases, because it is built from an empty kk.
+        Dim dir As String = DBHelper.GetKKWkDir(g_newConnState, "") & "\wordTmpFile"
+        If Not Directory.Exists(dir) Then
+            Exit Sub
+        End If
+        Try
+            Dim files() As String = Directory.GetFiles(dir)
+            If files.Length = 0 Then Exit Sub
+            Dim fileDlg As New Ocx11.ESFolderBrowserDialog
+            fileDlg.Description = ResourceControl.LoadResString("R28633", "word文件保存目录")
+            ' Existing files in the chosen folder are overwritten. Only the files listed in
+            ' openWordFiles are opened.
+            If fileDlg.ShowDialog(Nothing) = System.Windows.Forms.DialogResult.OK Then
+                Dim desDir As String = fileDlg.DirectoryPath
+                Dim sFile As String
+                For Each sFile In files
+                    File.Copy(sFile, desDir & "\" & PubFunc.GetFileName(sFile), True)
+                    If PubFunc.ItemExists(PubFunc.GetFileName(sFile), openWordFiles, ",") Then
+                        Process.Start(desDir & "\" & PubFunc.GetFileName(sFile))
+                    End If
+                Next
+            End If
+        Catch ex As Exception
+            ' The exception is raised again as error -1, so a caller using On Error catches it.
+            Err.Raise(-1, , ex.Message)
+        Finally
+            ' The folder is removed whether the user copied, cancelled or the copy failed, so
+            ' generated files are kept only if copied here.
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Writes an unprotected copy to the temp folder and then restores protection on the open book.
     ''' </summary>

@@ -142,7 +142,7 @@ Partial Friend Class XlCaseBook
         waterMarkingDoc = New XmlDocument
         ' Fetched once and reused for every tab. When it is Nothing, watermark headers get no
         ' watermark node.
-        waterMark = ESServices.SimpleQry.GetWaterMarking("", 0)
+        waterMark = SimpleQry.GetWaterMarking("", 0)
 
         For Each rngNode In printPropRoot.SelectNodes(gc_sTabIdName)
             propNode = rngNode.SelectSingleNode(ConstNodeNameHeader)

@@ -61,7 +61,7 @@ Partial Friend Class XlCaseBook
                 Loop
                 If moreThanOneRecord Then
                     If hasDateValue Then
-                        sCboStr = Constants.cBlank & sCboStr
+                        sCboStr = ESBasic.Constants.cBlank & sCboStr
                     End If
                 Else
                     arrCboStr = Nothing
@@ -258,11 +258,11 @@ Partial Friend Class XlCaseBook
         rtf_rowIdx = f.Rng.r1
         rtf_colIdx = f.Rng.c1
 
-        If t.Style = ESEnum.CESEnum_TabStyle.ES_TAB_FIX Then
+        If t.Style = CESEnum_TabStyle.ES_TAB_FIX Then
             'do nothing
-        ElseIf t.Style = ESEnum.CESEnum_TabStyle.ES_TAB_ROW Then
+        ElseIf t.Style = CESEnum_TabStyle.ES_TAB_ROW Then
             rtf_rowIdx = rtf_rowIdx + rn - 1
-        ElseIf t.Style = ESEnum.CESEnum_TabStyle.ES_TAB_COL Then
+        ElseIf t.Style = CESEnum_TabStyle.ES_TAB_COL Then
             rtf_colIdx = rtf_colIdx + rn - 1
         Else
             rtf_rowIdx = rtf_rowIdx + rn - 1
@@ -287,7 +287,7 @@ Partial Friend Class XlCaseBook
 
     Private Sub Show_FormControl()
         ' Form controls are placed only when the login feature level reaches featureControl.
-        If g_newConnState.loginInfo.feature < ESEnum.CESEnumFeatureNO.featureControl Then
+        If g_newConnState.loginInfo.feature < Enum_Feature.featureControl Then
             Exit Sub
         End If
         ' Controls are made non-editable when either the case or the work item is read-only.
@@ -324,7 +324,7 @@ Partial Friend Class XlCaseBook
     End Sub
 
     Private Sub AddFormControl_InsertRow(ByVal rcFlag As CESEnum_TabStyle, ByVal sheetId As Integer, ByVal base As Integer, ByVal num As Integer)
-        If g_newConnState.loginInfo.feature < ESEnum.CESEnumFeatureNO.featureControl Then
+        If g_newConnState.loginInfo.feature < Enum_Feature.featureControl Then
             Exit Sub
         End If
         Dim formControlCanEdit As Boolean = If(m_bReadOnly Or m_bWiIsReadOnly, 0, 1)
@@ -353,7 +353,7 @@ Partial Friend Class XlCaseBook
                     rs.MoveNext()
                     Continue While
                 End If
-                If rcFlag = ESEnum.CESEnum_TabStyle.ES_TAB_ROW Then
+                If rcFlag = CESEnum_TabStyle.ES_TAB_ROW Then
                     sR1 = base
                     sR2 = base + num - 1
                     ' The inserted block, from base to base + num - 1, must lie wholly inside the
@@ -367,7 +367,7 @@ Partial Friend Class XlCaseBook
                     End If
                     sC1 = f.Rng.c1
                     sC2 = f.Rng.c2
-                ElseIf rcFlag = ESEnum.CESEnum_TabStyle.ES_TAB_COL Then
+                ElseIf rcFlag = CESEnum_TabStyle.ES_TAB_COL Then
                     sC1 = base
                     sC2 = base + num - 1
                     bRange = f.Rng.c1 <= sC1 And f.Rng.c2 >= sC1 And f.Rng.c1 <= sC2 And f.Rng.c2 >= sC2

@@ -1,4 +1,5 @@
 Option Compare Text
+Imports System.Threading
 
 Partial Friend Class XlCaseBook
     Inherits XlBook
@@ -616,7 +617,7 @@ Partial Friend Class XlCaseBook
     ''' </summary>
     Public Function HasUpdStack(ByRef updId As Integer) As Boolean
         If m_oUpdStack.Count = 0 AndAlso String.IsNullOrEmpty(m_sUpdStackPicNames) AndAlso String.IsNullOrEmpty(m_sUpdStackLinkNames) Then Return False
-        If m_iUpdStackUpdId = 0 Then m_iUpdStackUpdId = DBHelper.GetSysId(modESXlMain.g_newConnState, CESEnum_SysId.Updid, 1, "")
+        If m_iUpdStackUpdId = 0 Then m_iUpdStackUpdId = DBHelper.GetSysId(g_newConnState, CESEnum_SysId.Updid, 1, "")
         updId = m_iUpdStackUpdId
         Return True
     End Function
@@ -658,7 +659,7 @@ Partial Friend Class XlCaseBook
             ' Monitor.Exit in Finally always releases it.
             Monitor.Enter(locker)
             '等待DD宏事件执行完毕
-            Do While (modESXlMain.g_oOperator.InEditMode)
+            Do While (g_oOperator.InEditMode)
                 ' Polls once a second until the operator leaves edit mode, so a pushed value
                 ' does not land in the middle of a local edit. There is no timeout.
                 Thread.Sleep(1000)
@@ -756,13 +757,13 @@ Partial Friend Class XlCaseBook
         Dim picName As String = u.Val(0, 0)
         If String.IsNullOrEmpty(picName) Then Exit Sub
         Dim oPic As New ESCasePic
-        oPic.Connect(modESXlMain.g_newConnState, "", "")
+        oPic.Connect(g_newConnState, "", "")
         ' The picture is loaded into local storage under the current kk and rcId before
         ' Show_Pic_ redraws, so the redraw can find it.
         oPic.Db2Local_(CESEnum_PicOrLink.Pic, m_sKk, m_sRcId, "", picName, True, False, True, False)
         Me.Show_Pic_(False, False, False, False, False)
         ' Only the top-left cell r1,c1 is relocked according to u.Lock.
-        modESXlMain.g_oOperator.SetRngLocked(u.Rng.sheetIdx, u.Rng.r1, u.Rng.r1, u.Rng.c1, u.Rng.c1, u.Lock, True, ObtaTor.CESEnum_SetPromptStyleType.None)
+        g_oOperator.SetRngLocked(u.Rng.sheetIdx, u.Rng.r1, u.Rng.r1, u.Rng.c1, u.Rng.c1, u.Lock, True, CESEnum_SetPromptStyleType.None)
     End Sub
 
     ''' <summary>
@@ -774,9 +775,9 @@ Partial Friend Class XlCaseBook
         Dim linkName As String = u.Val(0, 0)
         If String.IsNullOrEmpty(linkName) Then Exit Sub
         Dim oLink As New ESCasePic
-        oLink.Connect(modESXlMain.g_newConnState, "", "")
+        oLink.Connect(g_newConnState, "", "")
         oLink.Db2Local_(CESEnum_PicOrLink.Link, m_sKk, m_sRcId, "", linkName, True, False, True, False)
         Me.Show_Link_(False, False)
-        modESXlMain.g_oOperator.SetRngLocked(u.Rng.sheetIdx, u.Rng.r1, u.Rng.r1, u.Rng.c1, u.Rng.c1, u.Lock, True, ObtaTor.CESEnum_SetPromptStyleType.None)
+        g_oOperator.SetRngLocked(u.Rng.sheetIdx, u.Rng.r1, u.Rng.r1, u.Rng.c1, u.Rng.c1, u.Lock, True, CESEnum_SetPromptStyleType.None)
     End Sub
 End Class

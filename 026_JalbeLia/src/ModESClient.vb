@@ -114,16 +114,4 @@ L1:
             sortObj.Add(execTime, execObj)
         End If
     End Sub
-    ''' <summary>
-    ''' Returns True when execObj is in any comma list. A Nothing or empty list gives False.
-    ''' </summary>
-    Public Function SortExistsObj(ByVal execObj As String, ByRef sortObj As SortedList) As Boolean
-        If sortObj Is Nothing Then Return False
-        If sortObj.Count = 0 Then Return False
-        For Each v As String In sortObj.Values
-            If PubFunc.ItemExists(execObj, v, ",") Then Return True
-        Next
-
-        Return False
-    End Function
 End Module

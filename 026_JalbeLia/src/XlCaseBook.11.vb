@@ -177,51 +177,45 @@ Partial Friend Class XlCaseBook
 
     End Sub
     ''' <summary>
-    ''' The order is fixed: rules, then auto IDs with the rules triggered on those fields, then
-    ''' barcodes. The book is unprotected at most once. It is re-protected in Finally only if this
-    ''' call unprotected it.
+    ''' 根据父表或者子表操作（新增、删除、粘贴）所关联的自动化ID创建（子表字段所关联的AutoId不再自动刷新，变成保留原来的旧值不动）
     ''' </summary>
-    Private Sub CreTriggerObjs(ByRef hTabs As Dictionary(Of String, String), ByVal autoIdTabs As String, _
-                               ByRef hBarcodeTabs As Dictionary(Of String, String), ByVal barcodeTabs As String, _
-                               Optional ByVal manualFill As Boolean = False, Optional ByVal manualFillRng As XlRng = Nothing, Optional ByVal triggerRule As Boolean = True)
+    ''' <param name="hTabs">操作表的内容有变更时,刷新操作表所关联的自动化ID</param>
+    ''' <param name="autoIdTabs">操作表（包含ESBind关联的表，其它操作表）|| 绑定表附带了自动化规则||有键值发生变动时 才会刷新</param>
+    Private Sub CreTriggerObjs(ByRef hTabs As Dictionary(Of String, String), ByVal autoIdTabs As String, ByRef hBarcodeTabs As Dictionary(Of String, String), ByVal barcodeTabs As String, Optional ByVal manualFill As Boolean = False, Optional ByVal manualFillRng As XlRng = Nothing)
+        ' This is true only when this call unprotected the book. Finally then protects the book
+        ' again, so a book that was already unprotected stays that way.
         Dim bUnProtect As Boolean = False
-
         Try
-            ' Rules run only when the agent holds rules and triggerRule is True.
-            If Not m_oRuleAgent.IsEmpty Then
-                If triggerRule Then
-                    '7,8 执行规则
-                    If Not bUnProtect Then bUnProtect = UnProtectBook()
-                    Rule_Apply("", False, False, manualFill, manualFillRng, hTabs, autoIdTabs, hBarcodeTabs, barcodeTabs)
-                End If
+            '执行自动化规则
+            If Me.m_oRuleAgent.IsEmpty = False Then
+                If bUnProtect = False Then bUnProtect = UnProtectBook(False)
+                Rule_Apply("", False, False, manualFill, manualFillRng, hTabs, autoIdTabs, hBarcodeTabs, barcodeTabs)
             End If
-
-            Dim sFlds As String
+            '执行所有前一个粘贴时，新增子表触发的接口
+            Me.RuleInsDetail_Apply()
             If hTabs.Count > 0 Then
-                sFlds = ModESClient.JoinHash(hTabs, ";", ":")
-                If Not String.IsNullOrEmpty(sFlds) Then
-                    If Not bUnProtect Then bUnProtect = UnProtectBook()
-                    '7,8 
-                    CreAutoIdByBindChg(sFlds, autoIdTabs, manualFill, manualFillRng)
-
-                    GetTriggerRulesOnFlds(sFlds, hTabs, autoIdTabs, hBarcodeTabs, barcodeTabs)
+                Dim tabIds As String = JoinHash(hTabs, CURSTEP_SEP, CType_SEP, True)
+                If Not String.IsNullOrEmpty(tabIds) Then
+                    If (bUnProtect = False) Then bUnProtect = UnProtectBook(False)
+                    '执行自动化ID规则 ！！！
+                    Call CreAutoIdByBindChg(tabIds, autoIdTabs, manualFill, manualFillRng)
+                    '根据操作了的控件，获取触发器
+                    GetTriggerRulesOnFlds(tabIds, hTabs, autoIdTabs, hBarcodeTabs, barcodeTabs)
                 End If
             End If
-
             If hBarcodeTabs.Count > 0 Then
-                sFlds = ModESClient.JoinHash(hBarcodeTabs, ";", ":")
-                If Not String.IsNullOrEmpty(sFlds) Then
-                    If Not bUnProtect Then bUnProtect = UnProtectBook()
-                    '7,8 
-                    CreBarcodeByBindChg(sFlds, barcodeTabs, manualFill, manualFillRng)
+                Dim barFlds As String = JoinHash(hBarcodeTabs, CURSTEP_SEP, CType_SEP, True)
+                If Not String.IsNullOrEmpty(barFlds) Then
+                    If (bUnProtect = False) Then bUnProtect = UnProtectBook(False)
+                    '执行条形码生成 ！！！
+                    Call CreBarcodeByBindChg(barFlds, barcodeTabs, manualFill, manualFillRng)
                 End If
             End If
-
         Catch ex As Exception
-            ' Every failure reaches the caller as ESCustomedException with code -988.
-            Throw New ESCustomedException(ex.Message, -988)
+            ' Errors are stored in m_err and are not raised to the caller.
+            m_err.SetError(ex, -1)
         Finally
-            If bUnProtect Then ProtectBook()
+            If bUnProtect = True Then ProtectBook(0)
         End Try
     End Sub
 

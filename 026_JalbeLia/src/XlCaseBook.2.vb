@@ -165,138 +165,128 @@ EH:
 
 #Region "插入行列改进"
 
-    Public Function InsertRow(Optional ByVal rcFlag As CESEnum_TabStyle = CESEnum_TabStyle.TABSTYLE_VERTICAL,
-                              Optional ByVal sheetId As Integer = 0,
-                              Optional ByVal base As Integer = 0,
-                              Optional ByVal num As Integer = 1,
-                              Optional ByVal t As XlTable = Nothing,
-                              Optional ByVal baseCopyToInsRng As Integer = 0,
-                              Optional ByVal callOnOpenCase As Boolean = False,
-                              Optional ByVal isInBatch As Boolean = False,
-                              Optional ByVal manualOp As Boolean = False,
-                              Optional ByVal callByUpdStack As Boolean = False) As Boolean
-        If sheetId = 0 Then sheetId = m_oOperator.activeSheetId
-        If base = 0 Then base = IIf(rcFlag = CESEnum_TabStyle.TABSTYLE_VERTICAL, m_oOperator.activeRow, m_oOperator.activeColumn)
-        Dim bOEv As Boolean = False
-        Dim bOrR As Boolean, bUnProtect As Boolean = False
-        bUnProtect = False
-        Dim bUnMerged As Boolean = False
-        Dim bTmp As Boolean = False
+    Public Function InsertRow(Optional ByVal rcFlag As CESEnum_TabStyle = CESEnum_TabStyle.byRow _
+                                       , Optional ByVal sheetId As Integer = 0 _
+                                       , Optional ByVal base As Integer = 0 _
+                                       , Optional ByVal num As Integer = 1 _
+                                       , Optional ByVal t As XlTable = Nothing _
+                                       , Optional ByVal baseCopyToInsRng As Integer = 0 _
+                                       , Optional ByVal callOnOpenCase As Boolean = False _
+                                       , Optional ByVal isInBatch As Boolean = False _
+                                       , Optional ByVal manualOp As Boolean = False _
+                                      ) As Boolean
+
+        '初始化
+        If sheetId = 0 Then sheetId = m_oOperator.ActiveTable.SheetId
+        If base = 0 Then
+            base = IIf(rcFlag = CESEnum_TabStyle.byRow, m_oOperator.ActiveCell.Row, m_oOperator.ActiveCell.Column)
+        End If
+
+        Dim bEnableEvent As Boolean = False
+        Dim bEnableRefresh As Boolean = False
+        Dim bProtectBook As Boolean = False
+        Dim bForMergeCell As Boolean = False
+        Dim bIsCellEdit As Boolean = False
 
         Try
+            bIsCellEdit = m_oOperator.IsCellEdit(False)
+            bEnableEvent = DisableEvent()
+            bEnableRefresh = DisableRefresh()
+
+            '不判断返回值,插入行操作应该可以一直进行下去
+            bProtectBook = UnProtectBook(False)
+
+            If t Is Nothing Then t = GetTabForDelRow_(sheetId, rcFlag, base)
 
             If t Is Nothing Then
-                t = GetTabForDelRow_(sheetId, rcFlag, base)
-                If t Is Nothing Then
-                    RaiseError(28612, "")
-                End If
-            End If
-            ' Finally restores only the states whose flags these calls set True.
-            bTmp = m_oOperator.EnableExcel(False) '2.0
-            bOEv = DisableEvent()
-            ' Inserts made while opening a case or replayed from the update stack are not
-            ' recorded again. The entry is added before the range check below, so it holds the
-            ' requested base even if the insert then fails. Vertical inserts record row base
-            ' with the table's first column; others record the table's first row with column
-            ' base.
-            If EnableShareDoc AndAlso Not callOnOpenCase AndAlso Not callByUpdStack Then
-                Dim rng As New XlRng
-                rng.sheetIdx = sheetId
-                rng.r1 = IIf(rcFlag = CESEnum_TabStyle.TABSTYLE_VERTICAL, base, t.Rng.r1)
-                rng.c1 = IIf(rcFlag = CESEnum_TabStyle.TABSTYLE_VERTICAL, t.Rng.c1, base)
-                Dim oUpdInfo As New tUpdInfo With {.UpdOp = EnumUpdOp.InsertRC, .Rng = rng, .tSty = rcFlag, .NofInsOrDel = num}
-                m_oUpdStack.Add(oUpdInfo)
+                RaiseError(28612, "")
             End If
 
-            bOrR = DisableRefresh() '2.0
-
-            bUnProtect = UnProtectBook(False)
-
-            Dim rStart As Integer, rEnd As Integer
-            ' base must fall within the span RcInfo reports for the table, else error 28622.
-            RcInfo(rcFlag, t.SheetId, base, rStart, rEnd)
-            If base >= rStart And base <= rEnd Then
-            Else
+            Dim VB6_r1 As Integer
+            Dim VB6_r2 As Integer
+            RcInfo(rcFlag, t.SheetId, base, VB6_r1, VB6_r2)
+            ' The insert point must lie inside the row or column range returned by RcInfo.
+            If Not (base >= VB6_r1 And base <= VB6_r2) Then
                 RaiseError(28622, "")
             End If
 
-            ' Rows never go in at the table's first row or column: with rows 5 to 12 and base
-            ' 5, they go in from 6.
-            If (rcFlag = CESEnum_TabStyle.TABSTYLE_VERTICAL And base = t.Rng.r1) Or
-               (rcFlag = CESEnum_TabStyle.TABSTYLE_HORIZONTAL And base = t.Rng.c1) Then
+            '汇总行上移一行
+            If (rcFlag = CESEnum_TabStyle.byRow And base = t.Rng.r1) _
+                Or (rcFlag = CESEnum_TabStyle.byCol And base = t.Rng.c1) Then
+
                 base += 1
             End If
 
-
-            Dim isBaseAtTableLastRC As Boolean = False
-            ' While opening a case the last-row case is never assumed, so the inserted span
-            ' always starts at base.
+            '在最后一条记录上插入行
+            Dim isInsRowOnLastRecord As Boolean = False
+            ' While a case is being opened an insert is never treated as being on the last record.
             If Not callOnOpenCase Then
-                If rcFlag = CESEnum_TabStyle.TABSTYLE_VERTICAL Then
-                    'base在表格最后一行
-                    isBaseAtTableLastRC = base = t.Rng.r2
-                ElseIf rcFlag = CESEnum_TabStyle.TABSTYLE_HORIZONTAL Then
-                    isBaseAtTableLastRC = base = t.Rng.c2
+                If rcFlag = CESEnum_TabStyle.byRow Then
+                    isInsRowOnLastRecord = base = t.Rng.r2
+                ElseIf rcFlag = CESEnum_TabStyle.byCol Then
+                    isInsRowOnLastRecord = base = t.Rng.c2
                 End If
             End If
-            ' In a batch merges are left as they are and not restored afterwards.
+
+            ' Merges are lifted so the insert does not cut merged areas; in a batch they are left
+            ' alone.
             If Not isInBatch Then
-                bUnMerged = UnMerge(t)
+                bForMergeCell = UnMerge(t)
             End If
-            If Not m_oOperator.InsertRC(rcFlag, sheetId, base, num, isBaseAtTableLastRC, baseCopyToInsRng, isInBatch) Then
-                InsertRow = False
-                Exit Function
+
+            If Not m_oOperator.InsertRow(rcFlag, sheetId, base, num, isInsRowOnLastRecord, baseCopyToInsRng, isInBatch) Then
+                Return False
             End If
+
+            '调整数据源(调整其他表格区域,汇总区域,约束区域,样式区域等)
             AdjustDtRng(rcFlag, sheetId, base, num, callOnOpenCase)
 
-            ' New rows or columns span base to base+num-1, or base+1 to base+num when base was
-            ' the table's last one; for base 10 and num 3 that is 10 to 12 or 11 to 13.
-            Dim rng_beInsRows_From As Integer = base
-            If isBaseAtTableLastRC Then rng_beInsRows_From += 1
-
-            Dim rng_beInsRows_To As Integer = base + num
-            If Not isBaseAtTableLastRC Then rng_beInsRows_To -= 1
-            ' Only manual inserts unlock the new cells.
+            '手动插入行，解锁插入行的字段
             If manualOp Then
+                Dim c1 As Integer
+                Dim c2 As Integer
 
-                UnLockFldsOnInsertRc(t, rcFlag, rng_beInsRows_From, rng_beInsRows_To)
-            End If
-            If Not callOnOpenCase AndAlso Not isInBatch Then
-                ' Links are rebuilt across the whole table span, not just the inserted rows:
-                ' the table's first row or column goes in as base and its length as num, so
-                ' rows 5 to 14 give 5 and 10.
-                AddLink_InsertRow(rcFlag, sheetId, IIf(t.Style = CESEnum_TabStyle.TABSTYLE_VERTICAL, t.Rng.r1, t.Rng.c1), IIf(t.Style = CESEnum_TabStyle.TABSTYLE_VERTICAL, t.Rng.r2 - t.Rng.r1 + 1, t.Rng.c2 - t.Rng.c1 + 1))
-                ' After the last row with no copy source, one extra row or column gets form
-                ' controls.
-                AddFormControl_InsertRow(rcFlag, sheetId, base, num + IIf(isBaseAtTableLastRC AndAlso baseCopyToInsRng = 0, 1, 0))
-            End If
-            InsertRow = True
-            Exit Function
+                ' Not on the last record the new lines are base..base+num-1; on the last record
+                ' they follow it. With base 10 and num 3 that gives 10..12 or 11..13.
+                c1 = base
+                If isInsRowOnLastRecord Then c1 += 1
 
-        Catch excom As COMException
-            EchoError(excom, excom.ErrorCode, "InsertRow", AppInstance.ExcelAppHwnd)
-        Catch ex As Exception
-            EchoError(ex, -595, "InsertRow", AppInstance.ExcelAppHwnd)
+                c2 = base + num
+                If Not isInsRowOnLastRecord Then c2 -= 1
+
+                UnLockFldsOnInsertRc(t, rcFlag, c1, c2)
+            End If
+
+            '添加链接
+            If Not (callOnOpenCase OrElse isInBatch) Then
+                ' On the last record with no copy source, one extra line is linked; num 2 links 3
+                ' lines.
+                AddLink_InsertRow(rcFlag, sheetId, base, num + IIf(isInsRowOnLastRecord And baseCopyToInsRng = 0, 1, 0))
+            End If
+
+            Return True
+
+        Catch exp As COMException
+            EchoError(exp, exp.ErrorCode, "插入行", AppInstance.ExcelAppHwnd)
+        Catch exp As Exception
+            EchoError(exp, -595, "插入行", AppInstance.ExcelAppHwnd)
         Finally
-            ' Remerge errors are swallowed so protection, refresh, events and Excel are still
-            ' restored.
             Try
-                If bUnMerged Then
-                    SetMerge(t)
-                End If
+                ' Errors while re-merging are swallowed so protection, refresh and events are
+                ' still restored.
+                If bForMergeCell Then SetMerge(t)
             Catch
             End Try
 
-            If bUnProtect Then ProtectBook(0) '2.0
-            If bOrR Then EnableRefresh() '2.0
-            If bOEv Then EnableEvent() '2.0
-            If bTmp Then
-                m_oOperator.EnableExcel(True) '2.0
-            End If
+            ' Only states this call actually changed are restored, so a caller's disabled events
+            ' or protection stay as they were.
+            If bProtectBook Then ProtectBook()
+            If bEnableRefresh Then EnableRefresh()
+            If bEnableEvent Then EnableEvent()
+
+            If bIsCellEdit Then m_oOperator.IsCellEdit(True)
         End Try
 
-        ' Reached only after an exception was caught; both other exits leave earlier.
-        InsertRow = False
     End Function
     ''' <summary>
     ''' Unlocks the inserted span in each eligible field; the other axis comes from the field's

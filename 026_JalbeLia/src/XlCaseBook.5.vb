@@ -158,7 +158,7 @@ Partial Friend Class XlCaseBook
                         ' first 2D-barcode field, and then reused.
                         If codeRepo Is Nothing Then
                             codeRepo = New ESStd2dBarCodeRepo
-                            codeRepo.Connect(modESXlMain.g_newConnState, "", "")
+                            codeRepo.Connect(g_newConnState, "", "")
                         End If
                         barCode = codeRepo.GetOne(.StdId)
                         oXlFld.fld2dBarcodeType = barCode.CodeType
@@ -536,8 +536,8 @@ nextI:
         Dim bAll As Boolean
         Dim nReturnRow As Integer, nReturnCol As Integer
         Dim nFieldNumRow As Integer
-        Dim dbAccessorCreator As CoDBCommonLib.cDBAccessorCreator
-        Dim dbAccessor As CoDBCommonLib.IDBAccessor
+        Dim dbAccessorCreator As CLDBCommon.cDBAccessorCreator
+        Dim dbAccessor As CLDBCommon.IDBAccessor
         Dim i As Integer
         Dim xlFld As XlField
 
@@ -587,7 +587,7 @@ nextI:
             nReturnCol = 0
         End If
 
-        dbAccessorCreator = New CoDBCommonLib.cDBAccessorCreatorClass
+        dbAccessorCreator = New CLDBCommon.cDBAccessorCreator
         dbAccessor = dbAccessorCreator.CreateAccessor_Local(Me.m_conn, "")
 
         Dim sqlFlds As String = ""
@@ -684,12 +684,12 @@ next_I:
     ''' </summary>
     Private Sub Xl_getArrVForBatchIns1_2DB(ByRef vFld() As Object, ByRef vFldFormula() As Object, t As XlTable)
         Dim nReturnRow As Integer, nFieldNum As Integer
-        Dim dbAccessor As CoDBCommonLib.IDBAccessor
-        Dim dbAccessorCreator As CoDBCommonLib.cDBAccessorCreator
+        Dim dbAccessor As CLDBCommon.IDBAccessor
+        Dim dbAccessorCreator As CLDBCommon.cDBAccessorCreator
         Dim xlFld As XlField
         Dim xlTabRng As XlRng
         Dim tmpTabName As String, sqlFlds As String, sqlFldTypes As String
-        Dim sesPrefix As String = "S" & modESXlMain.g_newConnState.loginInfo.sesId
+        Dim sesPrefix As String = "S" & g_newConnState.loginInfo.sesId
         Dim i As Integer
 
         ' The session table name is "S" plus the session id, "_" and the local table name. For
@@ -713,8 +713,8 @@ next_I:
             End If
         Next i
 
-        dbAccessorCreator = New CoDBCommonLib.cDBAccessorCreatorClass
-        With modESXlMain.g_newConnState
+        dbAccessorCreator = New CLDBCommon.cDBAccessorCreator
+        With g_newConnState
             dbAccessor = dbAccessorCreator.CreateAccessor(.server, .port, .db, .token, .dbmsType, .isLocal <> 0, False, .loginInfo.sesId, "")
         End With
 
@@ -723,7 +723,7 @@ next_I:
             dbAccessor.BatchInsertForExcel(tmpTabName, t.Style, sqlFlds, sqlFldTypes, m_sKk, 0, vFld, vFldFormula, False)
             dbAccessor.CommitTrans()
         Catch ex As Exception
-            dba = DBHelper.CreateDba(modESXlMain.g_newConnState, "")
+            dba = DBHelper.CreateDba(g_newConnState, "")
             Xl_getArrVForBatchIns_(tmpTabName, vFld, vFldFormula, t, dba)
         End Try
     End Sub

@@ -14,276 +14,197 @@ Partial Friend Class XlCaseBook
 
 
 
-    '删除行(列)
-    'rcFlag: 枚举：2=删除行，3=删除列
-    '@base: 表单所在行(列)序号(因为插入时这行下面的行会下移，所以插入第一行时，新行后面的行会下移)。
-    '       将插入第一行时，@base可以置0
-    'delNum：要删除的行（列）数
-    'sheetId:表单所在的sheet的ID号(如果是全表的截取可能直接定位不到表单，需要通过sheet定位到全表)
-    '               当全表截取下会自动拓展的行(列)的表达式需要用到表单(全表)的行定义
-    'callByUpdStack:标识该行(列)删除是否由更新栈回调发起的，若是则 保证不会再次追加到更新栈。
-    Friend Function DeleteRC(Optional ByVal rcFlag As CESEnum_TabStyle = CESEnum_TabStyle.s_row, Optional ByVal base As Int32 = 0, Optional ByVal delNum As Int32 = 0, Optional ByVal t As XlTable = Nothing, Optional ByVal sheetId As Int32 = 0, Optional ByVal manualOp As Boolean = False, Optional ByVal callByUpdStack As Boolean = False) As Boolean
-
-        ' Returns True only when the delete completes. base = 0 deletes the lines chosen by
-        ' DeleteRCSelection within t, or within the active table; otherwise delNum lines are
-        ' deleted from base.
-        Dim isProtect As Boolean
-        Dim eventDisabled As Boolean
-        Dim refreshDisabled As Boolean
-        Dim r1 As Int32
-        Dim r2 As Int32
-        Dim r3 As Int32
-        Dim isChangeMerge As Boolean
-
-        Dim deleted As Int32
-        Dim todel As Int32
-        Dim b1 As Int32
-        Dim b2 As Int32
-        Dim succ As Boolean
-        Dim isAdded_R As Boolean
-        Dim isAdded_C As Boolean
-        Dim addedR As Boolean
-        Dim addedC As Boolean
-
-        Dim orgBase As Int32
-
-        Dim rowStart As Int32
-
-        Dim relateR1 As Int32
-        Dim relateR2 As Int32
-
-        Dim srcSheetIdx As Int32 '在多附件下用到
-
-        Dim rngRS As Collection
-        Dim rngCount As Int32
-
-        Dim _isAdjustDtRng As Int32
-
+    '功能：删除行;
+    'rcFlag=1:按行删除;=2:按列删除
+    '标记是否弹窗调用
+    '@return True=删除成功False=删除失败  
+    Friend Function DeleteRC(Optional ByVal rcFlag As CESEnum_TabStyle = CESEnum_TabStyle.byRow, Optional ByVal base As Integer = 0, Optional ByVal delNum As Integer = 0, Optional ByVal t As XlTable = Nothing, Optional ByVal sheetId As Integer = 0, Optional ByVal manualOp As Boolean = False) As Boolean
+        Const PROC_NAME As String = "DeleteRc"
         m_err.Reset()
+        Dim succeed As Boolean
+        Dim bDsp As Boolean
+        Dim bFreezePN As Boolean
+        Dim bUnMerge As Boolean
+        Dim bProtect As Boolean
+        Dim i As Integer
+        Dim t1 As Integer
+        Dim t2 As Integer
+        Dim NewBase As Integer
+        Dim avUsedRng As Integer
+        Dim zUsedRng As Integer
+        Dim cleanR1 As Integer
+        Dim cleanR2 As Integer
+        Dim nRcNum As Integer
+        Dim continueR1 As Integer
+        Dim continueR2 As Integer
+        Dim nRet1 As Integer
+        Dim nRet2 As Integer
+        Dim bRcDelUP As Boolean
+        Dim bRcDelDOWN As Boolean
+        Dim bAnyDelUP As Boolean
+        Dim bAnyDelDOWN As Boolean
+        Dim c As New Collection
 
-        '获取拆分信息
-        rngRS = New Collection
-        isChangeMerge = False
-        On Error GoTo ErrH1
-        '关闭更新和刷新
-        eventDisabled = DisableEvent()
-        refreshDisabled = DisableRefresh()
-        isProtect = UnProtectBook(False)
-        orgBase = 0
+        bUnMerge = False
+        On Error GoTo L1
+        ' The prior states are kept so that L0 can restore exactly what was changed.
+        bDsp = DisableEvent()
+        bFreezePN = DisableRefresh()
+        bProtect = UnProtectBook(False)
 
+        ' With base = 0 the spans come from the engine for the whole table. Otherwise delNum items
+        ' are deleted from base.
         If base = 0 Then
-
-            If t Is Nothing Then t = m_oActT
-
+            'rcFlag=1:按行删除;=2:按列删除
             If t Is Nothing Then
-                Call ErrorControl.RaiseError(28613, "")
+                t = m_oActT
             End If
-
-            ' For cross tables the operator also gets the table's first row (column style) or
-            ' first column (row style); otherwise it gets 0.
-            If t.IsCross Then
-                If t.Style = CESEnum_TabStyle.s_col Then
-                    orgBase = t.Rng.r1
-                ElseIf t.Style = CESEnum_TabStyle.s_row Then
-                    orgBase = t.Rng.c1
-                End If
+            If t Is Nothing Then
+                Call ErrorControl.RaiseError(28613)
             End If
+            '支持连续删除
+            succeed = m_oOperator.GetSkRcInfo2(rcFlag, t.Rng.r1, t.Rng.r2, t.Rng.c1, t.Rng.c2, c)
+            '剔除要删除的公式及验证的点
+            For i = c.Count To 1 Step -1
+                t1 = CInt(Split(c(i), ".")(0))
+                t2 = CInt(Split(c(i), ".")(1))
+                CanDeleteRC(rcFlag, t.SheetId, t1, t2)
 
-            '判断是否能完成删除
-            succ = m_oOperator.DeleteRCSelection(rcFlag, t.Rng.r1, t.Rng.r2, t.Rng.c1, t.Rng.c2, rngRS)
-
-            m_oOperator.ShowAllData(t.SheetId)
-            rngCount = rngRS.Count
-            '检查一下预删除区域的合法性
-            For rng = rngCount To 1 Step -1
-
-                r1 = CInt(Split(CStr(rngRS.Item(rng)), ":")(0))
-                todel = CInt(Split(CStr(rngRS.Item(rng)), ":")(1))
-
-                Call CanDeleteRC(rcFlag, t.SheetId, r1, todel)
-
-                rowStart = 0
-                r3 = 0
-
-                RcInfo(rcFlag, t.SheetId, r1, rowStart, r3)
-
-                ' The start must fall inside the line span that RcInfo returns.
-                If Not (r1 >= rowStart And r1 <= r3) Then
-                    Call ErrorControl.RaiseError(28622, "")
+                cleanR1 = 0
+                cleanR2 = 0
+                Call RcInfo(rcFlag, t.SheetId, t1, cleanR1, cleanR2)
+                ' The start must lie inside the span that RcInfo reports for it. Otherwise error
+                ' 28622 is raised.
+                If Not (t1 >= cleanR1 And t1 <= cleanR2) Then
+                    '2012-11-13,现在修改情况按撤消后行列调整处理，这里面经常出问题
+                    ErrorControl.RaiseError(28622)
                 End If
-
             Next
 
-            b1 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.r1, t.Rng.c1))
-            b2 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.r2, t.Rng.c2))
+            '2012-10-24,批注、备注等列宽调整问题，把界限放宽到表格首行，2012-10-30,底边界限也要放宽到表格末行
+            avUsedRng = CInt(IIf(rcFlag = CESEnum_TabStyle.byRow, t.Rng.r1, t.Rng.c1))
+            zUsedRng = CInt(IIf(rcFlag = CESEnum_TabStyle.byRow, t.Rng.r2, t.Rng.c2))
 
-            '撤销相关的子表拆分
-            isChangeMerge = UnMerge(t)
+            '2.先 UNMERGE
+            bUnMerge = UnMerge(t)
 
-            ' b2 shrinks by each count, so later iterations clamp against the table's current
-            ' bottom. relateR2 clamps the end to it: r1=5, todel=3, b2=6 gives 6.
-            For rng = rngCount To 1 Step -1
-                r1 = CInt(Split(CStr(rngRS.Item(rng)), ":")(0))
-                todel = CInt(Split(CStr(rngRS.Item(rng)), ":")(1))
-                addedR = False
-                addedC = False
-                r2 = r1
-                r2 = CInt(Max(r2, b1)) '真正的删除行(列)的开始
-                relateR1 = r1
-                relateR2 = CInt(Min(r1 + todel - 1, b2))
-                '删除行(列)
-                succ = m_oOperator.DeleteRC(rcFlag, t.SheetId, r2, todel, b1, b2, orgBase, addedR, addedC, srcSheetIdx, _isAdjustDtRng)
+            ' Entries are handled last to first. Each is "start.count", split on the dot.
+            For i = c.Count To 1 Step -1
+                t1 = CInt(Split(c(i), ".")(0))
+                t2 = CInt(Split(c(i), ".")(1))
 
-                '更新本地库中图片和链接的位置
-                DeleteRc_updatePicLinkInLocalDB(rcFlag, t.SheetId, relateR1, relateR2, todel, b2)
+                bRcDelUP = False
+                bRcDelDOWN = False
 
-                '处理 新增\删除行引起的 插入行时是否包括标题行
-                If addedR And r2 = b1 Then r2 = r2 + 1
-                If addedC And r2 = b2 Then r2 = r2 - 1
+                NewBase = t1
+                '2.1.是否有区域进出上移
+                NewBase = CInt(Max(NewBase, avUsedRng))
+                '2.2.是否有区域进出下移
+                continueR1 = t1
+                ' The end is clamped to the table's last row or column. For example, t1=10, t2=5
+                ' and zUsedRng=12 gives 12.
+                continueR2 = CInt(Min(t1 + t2 - 1, zUsedRng))
 
-                ' Once any range reports an added row or column, the flag stays set.
-                If Not isAdded_R Then isAdded_R = addedR
-                If Not isAdded_C Then isAdded_C = addedC
+                succeed = m_oOperator.DeleteRc(rcFlag, t.SheetId, NewBase, t2, avUsedRng, zUsedRng, bRcDelUP, bRcDelDOWN, nRet1, nRet2)
 
-                If todel > 0 Then
-                    deleted = deleted + todel
-                    b2 = b2 - todel
+                '@purpose 	If updating a target Workbook metadata table, or user data table, the trigger should work finely;
+                '@purpose 	If updating a local metadata table, the trigger does not work, 
+                '@purpose and we need manually handle the local metadate according to user's local workbook context.
+                Call DeleteRc_updatePicLinkInLocalDB(rcFlag, t.SheetId, continueR1, continueR2, t2, zUsedRng)
+                ' When an edge flag is set and NewBase sits on that edge, NewBase moves one step
+                ' inward.
+                If (bRcDelUP And NewBase = avUsedRng) Then NewBase = NewBase + 1
+                If (bRcDelDOWN And NewBase = zUsedRng) Then NewBase = NewBase - 1
+
+                ' The flags stay set once any entry raises them.
+                If Not bAnyDelUP Then bAnyDelUP = bRcDelUP
+                If Not bAnyDelDOWN Then bAnyDelDOWN = bRcDelDOWN
+
+                If t2 > 0 Then
+                    nRcNum = nRcNum + t2
+                    ' The bottom bound shrinks by each count deleted, so later entries are clamped
+                    ' against the already reduced table.
+                    zUsedRng = zUsedRng - t2
                 End If
-
-                If r2 > b2 Then r2 = b2
+                If NewBase > zUsedRng Then NewBase = zUsedRng
             Next
-        Else '如果按照行拆分，不考虑多个子表同时拆分的特殊情况
-            deleted = delNum
-
+        Else
+            nRcNum = delNum
             If t Is Nothing And sheetId > 0 Then
                 t = GetTabForDelRow_(sheetId, rcFlag, base)
             End If
-
             If t Is Nothing Then
-                Call ErrorControl.RaiseError(28614, "")
-            End If
-            '获取变化前数据区必须显示所有数据
-            m_oOperator.ShowAllData(t.SheetId)
-
-            If t.IsCross Then
-                If t.Style = CESEnum_TabStyle.s_col Then
-                    orgBase = t.Rng.r1
-                ElseIf t.Style = CESEnum_TabStyle.s_row Then
-                    orgBase = t.Rng.c1
-                End If
+                Call ErrorControl.RaiseError(28614)
             End If
 
-            b1 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.r1, t.Rng.c1))
-            b2 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.r2, t.Rng.c2))
-            ' A base before the table's first line is clamped to that line.
-            r2 = CInt(Max(base, b1))
+            '支持连续删除
+            avUsedRng = CInt(IIf(rcFlag = CESEnum_TabStyle.byRow, t.Rng.r1, t.Rng.c1))
+            zUsedRng = CInt(IIf(rcFlag = CESEnum_TabStyle.byRow, t.Rng.r2, t.Rng.c2))
+            ' A base before the table start is raised to the table's first row or column.
+            NewBase = CInt(Max(base, avUsedRng))
 
+            CanDeleteRC(rcFlag, t.SheetId, NewBase, nRcNum)
 
-            '检查是否能删除指定行列
-            CanDeleteRC(rcFlag, t.SheetId, r2, deleted)
+            cleanR1 = 0
+            cleanR2 = 0
+            Call RcInfo(rcFlag, t.SheetId, NewBase, cleanR1, cleanR2)
 
-            rowStart = 0
-            r3 = 0
-
-            RcInfo(rcFlag, t.SheetId, r2, rowStart, r3)
-
-            If Not (r2 >= rowStart And r2 <= r3) Then
-                Call ErrorControl.RaiseError(28622, "")
+            If Not (NewBase >= cleanR1 And NewBase <= cleanR2) Then
+                '2012-11-13,现在修改情况按撤消后行列调整处理，这里面经常出问题
+                ErrorControl.RaiseError(28622)
             End If
+            bUnMerge = UnMerge(t)
 
-            isChangeMerge = UnMerge(t)
+            continueR1 = NewBase
+            ' For example, NewBase=20, nRcNum=3 and zUsedRng=21 gives 21.
+            continueR2 = CInt(Min(NewBase + nRcNum - 1, zUsedRng))
 
-            relateR1 = r2
-            relateR2 = CInt(Min(r2 + deleted - 1, b2))
+            succeed = m_oOperator.DeleteRc(rcFlag, t.SheetId, NewBase, nRcNum, avUsedRng, zUsedRng, bAnyDelUP, bAnyDelDOWN, nRet1, nRet2)
 
-            succ = m_oOperator.DeleteRC(rcFlag, t.SheetId, r2, deleted, b1, b2, orgBase, isAdded_R, isAdded_C, srcSheetIdx, _isAdjustDtRng)
+            Call DeleteRc_updatePicLinkInLocalDB(rcFlag, t.SheetId, continueR1, continueR2, nRcNum, zUsedRng)
+            If (bAnyDelUP And NewBase = avUsedRng) Then NewBase = NewBase + 1
+            If (bAnyDelDOWN And NewBase = zUsedRng) Then NewBase = NewBase - 1
 
-            DeleteRc_updatePicLinkInLocalDB(rcFlag, t.SheetId, relateR1, relateR2, deleted, b2)
-
-            If isAdded_R And r2 = b1 Then r2 = r2 + 1
-            If isAdded_C And r2 = b2 Then r2 = r2 - 1
         End If
 
-        If deleted > 0 Then
-            ' The negative count shrinks the data ranges.
-            Call AdjustDtRng(rcFlag, t.SheetId, r2, deleted * -1, False)
+        If nRcNum > 0 Then
+            ' A negative count shrinks the stored table ranges.
+            Call AdjustDtRng(rcFlag, t.SheetId, NewBase, nRcNum * -1, False)
+        End If
 
-            ' Deletes replayed from the update stack are not appended again, so each change is
-            ' recorded once.
-            If Me.EnableShareDoc AndAlso (Not callByUpdStack) Then
-                Dim rng As New XlRng
-                rng.sheetIdx = t.SheetId
+        If bAnyDelUP Or bAnyDelDOWN Then    '20121030,批注 备注不能插行 操作过后不进行处理 插入行不是操作后删除里面的内容
+            avUsedRng = CInt(IIf(rcFlag = CESEnum_TabStyle.byRow, t.Rng.r1, t.Rng.c1))
+            zUsedRng = CInt(IIf(rcFlag = CESEnum_TabStyle.byRow, t.Rng.r2, t.Rng.c2))
+            ' The count passed is 1 or 2, depending on which edge flags were set.
+            AddLink_InsertRow(rcFlag, t.SheetId, CInt(IIf(bAnyDelUP, avUsedRng, zUsedRng)), CInt(IIf(bAnyDelUP, 1, 0) + IIf(bAnyDelDOWN, 1, 0)))
+        End If
 
-                ' For row deletes, the range starts at the first deleted row (one further if a
-                ' column was added) in the table's first column. Column deletes swap the roles.
-                rng.r1 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, IIf(isAdded_C, r2 + 1, r2), t.Rng.r1))
-                rng.c1 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.c1, IIf(isAdded_C, r2 + 1, r2)))
-
-
-
-                Dim updInfo As New tUpdInfo
-                updInfo.UpdOp = EnumUpdOp.DeleteRC
-                updInfo.Rng = rng
-                updInfo.tSty = rcFlag
-                updInfo.NofInsOrDel = deleted
-
-                m_oUpdStack.Add(updInfo)
-
+        ' In the loop path, succeed holds only the result of the last DeleteRc call.
+        If succeed Then
+            'bRcDelUP 和 bRcDelDOWN 在删除LocalName为空的对象时，永远为假，无论哪种情况，需要调用
+            'ProcTriggerObjsOnDeleteRC，因为需要检查，光标是否位于应用了业务规则的单元格上。
+            If manualOp Then
+                ' This is done only for manual operations, and runs later through the posted
+                ' callback.
+                ProcTriggerObjsOnDeleteRCAsync(t, rcFlag, continueR1, continueR2)
             End If
+            DeleteRC = True
         End If
 
-
-        '为删除后出现的新行或新列添加链路
-        If isAdded_R Or isAdded_C Then
-            ' The bounds are re-read because the table range has changed. The control count is 1
-            ' for each direction that gained a line, so 0 to 2.
-            b1 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.r1, t.Rng.c1))
-            b2 = CInt(IIf(rcFlag = CESEnum_TabStyle.s_row, t.Rng.r2, t.Rng.c2))
-            Call AddLink_InsertRow(rcFlag, t.SheetId, b1, b2 - b1 + 1)
-            Call AddFormControl_InsertRow(rcFlag, t.SheetId, CInt(IIf(isAdded_R, b1, b2)), CInt(IIf(isAdded_R, 1, 0) + IIf(isAdded_C, 1, 0)))
-        End If
-
-
-        ' A failed delete skips the triggers and returns False; the cleanup below still runs.
-        If Not succ Then GoTo ErrH
-
-        '触发按钮
-        If manualOp Then
-            '逻辑上不需要和C表的操作交叠执行，故采用异步方式进行刷新，可以省下一个渲染周期的时间
-            ProcTriggerObjsOnDeleteRCAsync(t, rcFlag, relateR1, relateR2)
-        End If
-
-        DeleteRC = True
-
-' This is reached on success, on failure and after ErrH1. Merges, refresh, events and protection
-' are restored only if this call changed them.
-ErrH:
+' Cleanup runs after both success and error, through Resume L0. Each state is restored only if its
+' matching disable call returned True.
+L0:
+        ' Errors are ignored here so that one failed restore does not skip the rest.
         On Error Resume Next
-
-        If isChangeMerge Then
-            Call SetMerge(t)
-        End If
-
-
-        If refreshDisabled Then
-            EnableRefresh()
-        End If
-
-        If eventDisabled Then EnableEvent()
-
-        If isProtect Then ProtectBook(0)
-
-        rngRS = Nothing
+        If bUnMerge Then Call SetMerge(t)    '复位合并标记：MERGE
+        If bFreezePN Then Call EnableRefresh()    '复位冻结标记：FreezePanes
+        If bDsp Then Call EnableEvent()    '复位事件 DISP
+        If bProtect Then Call ProtectBook(0) '复位保护
+        c = Nothing
         Exit Function
-
-
-ErrH1:
-        ' Errors are reported here instead of raised. The function then returns False through the
-        ' cleanup.
-        Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, "Delete rows", True, False)
-        Resume ErrH
-
-
+L1:
+        ErrorControl.EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, PROC_NAME, True)
+        Resume L0
     End Function
 
     ''' <summary>

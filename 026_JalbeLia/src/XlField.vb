@@ -15,10 +15,7 @@ Public Class XlField
     Public CtlType As ObtaTor.CESxlEnum_ctlType
     Public stdName As String
     Public notNull As Boolean
-    Public notNullCondSpec As String
-    Public notNullCondDistinct As Boolean
     Public notNullPrompt As String
-    Public fillPrompt As String
     Public Level As Integer
     Public isLock As Boolean
     Public lockeFormulaDone As Boolean
@@ -30,8 +27,6 @@ Public Class XlField
     Public linkEditMode As Integer
     Public LinkIgnoreFill As Boolean
     Public LinkCheckAuth As Boolean
-    Public LinkSaveOriCase As Boolean
-    Public LinkCloseOriCase As Boolean
     Public triggerRule As String
     Public linkRtSql As String
     Public linkRtAciU As Integer
@@ -53,7 +48,6 @@ Public Class XlField
     Public treeRtnType As Integer
     Public isUrl As Boolean
     Public CheckDescendant As Boolean
-    Public SortByNode As Boolean
     Public opCondSpec As String
     '字段对于第一个子表的行列值
     Private m_oRng0 As New CellRange
@@ -82,16 +76,12 @@ Public Class XlField
     Public FileSizeLimit As String
     Public FileExt As String
     Public TimeFmt As CESEnum_TimeFmt
-    Public AutoCompress As Boolean
     Public BaseType As CESEnum_BaseType
     ''' <summary>
     ''' Defaults to True unless the configuration sets it otherwise.
     ''' </summary>
     Public ShowFillDate As Boolean = True
-    Public HasDD As Boolean = False
     Public IsMulti As Boolean
-    Public IgnoreChar As String
-    Public DateAutoPopup As Boolean
     <NonSerialized()> _
     Public LinkType As Enum_LinkType
     <NonSerialized()> _
@@ -110,8 +100,6 @@ Public Class XlField
     Public m_oFldLinks As ESRtFldLinks
     <NonSerialized()> _
     Public locType As CESEnum_LocType
-    <NonSerialized()> _
-    Public PropBinds As ESRtFldPropBinds
 
     Public Property Rng0() As CellRange
         Get

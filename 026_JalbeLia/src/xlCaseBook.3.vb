@@ -271,18 +271,14 @@ Partial Friend Class XlCaseBook
         Me.OnTime()
     End Sub
 
-    Private Sub CalExecQry(ByRef qry As cRuleQry, Optional ByVal checkStartCond As Boolean = True)
-        If checkStartCond AndAlso Not Me.ExecStartCond(qry) Then Exit Sub
-        ' A rule name already present in the schedule is never added a second time.
-        If ModESClient.SortExistsObj(qry.RuleName, m_oTimeRulesBySort) Then Exit Sub
-        ' Any unit other than Minutes counts as seconds. For example, HInterval 5 with Minutes
-        ' gives Now + 5 minutes.
-        Dim d As Date = DateAdd(IIf(qry.IntervalUnit = CESEnum_TimeUnit.Minutes, DateInterval.Minute, DateInterval.Second), qry.HInterval, Now)
-        ' This rebuilds the time from midnight in whole seconds, which drops the fractional
-        ' second. For example, 10:15:30.7 plus 90 seconds gives 10:17:00.7, which is stored as
-        ' 10:17:00. Equal due times then share one key.
-        d = DateAdd(DateInterval.Second, DateDiff(DateInterval.Second, Today, d), Today)
-        ModESClient.SortAppendObjs(d, qry.RuleName, m_oTimeRulesBySort)
+    Private Sub CalExecQry(ByRef qry As cRuleQry)
+        Dim dtSortV As Date
+        dtSortV = DateAdd(IIf(qry.IntervalUnit = CESEnum_TimeUnit.eut_Minute, DateInterval.Minute, DateInterval.Second), qry.HInterval, Now)
+        ' This reduces the time to a whole number of seconds after today's midnight, so keys
+        ' compare at second granularity. Example: at 10:15:20 with unit seconds and HInterval 30,
+        ' the key is today 10:15:50.
+        dtSortV = DateAdd(DateInterval.Second, DateDiff(DateInterval.Second, Today, dtSortV), Today)
+        SortAppendObjs(dtSortV, qry.RuleName, m_oTimeRulesBySort)
     End Sub
 
     Private Sub OnTime()

@@ -202,6 +202,16 @@ public enum CESEnum_BaseType : int {
     cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
     // Another version's base types, which this version stores for no field (an integer, a time, a boolean, the choices).
     IntBType = 201, TimeBType = 202, BoolBType = 203, 单选 = 204, 多选 = 205,
+    // The case book's (XlCaseBook, CveltaVia) other names: booleans (the local tables' Boolean columns), dates, text,
+    // numbers, pictures and files; a title is merged like a picture (GH); a time field gets the clock.
+    Bln = BoolBType, E_BT_bool = BoolBType, E_BT_date = esBaseTypeDate, E_BT_text = esBaseTypeString, E_BT_digist = TimeBType,
+    CET_DATE = esBaseTypeDate, cstBln_Date = esBaseTypeDate, eTMDbFieldDate = esBaseTypeDate, cstBln_Number = esBaseTypeNum,
+    cstBln_String = esBaseTypeString, cstBln_Pic = esBaseTypePic, fpic = esBaseTypePic, vt_wfPicBk = esBaseTypePic,
+    ESTypeLink = esBaseTypeLink, vt_wfLinkBk = esBaseTypeLink, eTitle = esBaseTypePic,
+    // The case book's base types that no other name holds: a barcode, a field of no base type that rights colour, a
+    // drop-down that always hides its text, a date inserted by formula, a signature id, a variable, a keyword.
+    xdbPicture = esBaseTypePic, ESTypePic = esBaseTypePic,
+    Barcode = 206, cstBln_other = 207, dropdown_alwaysHideTxt = 208, eTMInsDT = 209, eSigatureID = 210, eVariant = 211, f_KeyWord = 212,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -678,6 +688,8 @@ public enum CESEnum_LocType : int {
     location = 2,
     // VeltaVia's names
     cCEunspecific = other,
+    // The case book's names of a field with no location
+    stdLocNone = other, eslocDefault = other, LetField = other,
 }
 public enum CESEnum_LogType : int {
     AutoTask = 0,
@@ -807,6 +819,8 @@ public enum CESEnum_PicOrLink : int {
     eLink = 2,
     /// <summary>A column of several files (VeltaVia's Uo_PageData; 3 as the add-in's CESEnum_PicOrLink numbers it).</summary>
     EMultiLink = 3,
+    // The case book's names
+    Pic = ePic, PICORLINK_Pic = ePic, ESCASEPICORLINK_PIC = ePic, Link = eLink,
 }
 public enum CESEnum_PromptPrint : int {
     SaveNoPrint = 0,
@@ -1183,6 +1197,8 @@ public enum CESEnum_SysId : int {
     cse_Master = none, // ObmeNix's spelling: a query field of no system id
     // VeltaVia's facade: a new picture's number
     V_P = SysIdPicNo,
+    // The case book's number of a shared document's update stack (XlCaseBook.UpdStack)
+    Updid = 98,
 }
 public enum CESEnum_SysOpInterval : int {
     eSysOpDelSession = 1,

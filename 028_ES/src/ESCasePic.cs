@@ -231,6 +231,29 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>
+    /// The local files of field rtfId in case kk's local tables (case_pic, case_link): "sheet-row-column" → path, as
+    /// the case book's base64 fields look them up.
+    /// </summary>
+    public Dictionary<string, string> GetLocalFileInfo(string kk, int rtfId)
+    {
+        Dictionary<string, string> files = new Dictionary<string, string>();
+        foreach (string t in new[] { "case_pic", "case_link" })
+        {
+            cESParams ps = new cESParams();
+            ps.SetText(0, "kk", kk);
+            ps.SetInt(1, "rtfId", rtfId);
+            IESRecordset rs = local().ExecQuery("select sh,r,c,path from " + t + " where kk=? and rtfId=?", ps);
+            if (rs == null) ThrowError(local().errDescription);
+            using (rs)
+            {
+                for (; !rs.eof; rs.MoveNext())
+                    files[rs.get_fieldsInt("sh") + "-" + rs.get_fieldsInt("r") + "-" + rs.get_fieldsInt("c")] = rs.get_fieldsText("path");
+            }
+        }
+        return files;
+    }
+
+    /// <summary>
     /// Writes the numbered pictures into picPath, one file each named after its number; returns
     /// number (or name unless byNo) → file path. Numbers with no picture are left out.
     /// </summary>

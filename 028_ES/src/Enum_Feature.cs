@@ -8,5 +8,6 @@ public enum Enum_Feature
     APPSwitch = 3,
     JYSW = 5,
     FSThirdPartyApp = 7,
+    featureControl = 6, // the case book's form controls, refused at or below JYSW
     EIS_FS_DING = APPSwitch, EIS_FS_MINI_DING = APPSwitch // ObmeNix's spellings (CESEnum_FeatureType): the WeChat/DingTalk apps
 }

@@ -6,6 +6,8 @@ using CLDBCommon;
 /// </summary>
 public class cTmpProp
 {
+    /// <summary>The local table of the template's field links (the case book looks up a special field's link table there).</summary>
+    public string DataDicLocalFieldLinkSuite { get { return "ES_v_RtfLink"; } }
     public bool SelLockedCell = false;
 
     public bool LockFormula = false;       

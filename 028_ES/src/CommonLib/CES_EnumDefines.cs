@@ -95,6 +95,7 @@ namespace CommonLib
         MainDb = eDataInServerDB,
         // VeltaVia's case book before a save: the values in the book's cells, not the server's (its rule variables)
         DBCtlsInBook_NoCurRowInGrids_NoSubTabs_NoSubResult = eDataInLocalDB,
+        XlDialog = eDataInLocalDB, // the case book's name of the same
     }
 
     public enum Enum_DataRef_ObjType

@@ -368,6 +368,7 @@ namespace CommonLib
         step_not_leaveword = Exclusive,
         // VeltaVia's facade
         eWftcConcurrent = parallel,
+        eImmediateComplete, // VeltaVia's facade: a task completed at once (its sheet is not saved first)
     }
 
     public enum CESEnum_DBCheckType
@@ -494,6 +495,7 @@ namespace CommonLib
         Idcard = kUseTypeIsDecode, None = kUseTypeUnknow, // ObmeNix's spellings (an ID card's barcode is read)
         // VeltaVia's facade: a barcode that collects (scans) data
         Collor = kUseTypeIsDecode,
+        UseTypeOf2dBarcode_AutoNumber = kUseTypeIsEncode, // the case book's
     }
 
     /// <summary>

@@ -90,6 +90,8 @@ namespace CLDBCommon
         ESqDelContact = esopImMsg,
         ContactToServer = esopImMsg,
         SimpleData = esopNone,
+        // VeltaVia's facade: a message sent back, a work item sent, a state change
+        EMesBackMsg = esopImMsg, eMesopSend = esopSubmitWi, eStatusChange = esopSchChange,
     }
 
     //枚举即时访问结果消息类型
@@ -318,6 +320,7 @@ namespace CLDBCommon
         // Another version's special types (an ID card, a knife, a video, booleans and selections), which this version
         // stores for no field.
         ciknife = 101, BVideo = 102, cst_TrueFalse = 103, cst_YesNo = 104, cst_Select = 105, cst_MbNo = 106, cst_FreeSelect = 107, cst_FreeNo = 108,
+        E_SBLOB = files, // the case book's several files in one field
     }
 
     //基表内部变量操作，表明该变量应该根据什么进行解释
@@ -390,6 +393,15 @@ namespace CLDBCommon
         Std_ValSet = stdDropdown,
         // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
         SystemVar = stdSysvar, dropdown = stdDropdown, tree = stdTree, list = stdList,
+        // The case book's (XlCaseBook, CveltaVia) names: system variables (creator, reviser, check-in number, user-defined),
+        // trees, lists, the dynamic member standards, signatures and seals, the form control; and a date standard.
+        eCreator = stdSysvar, eReviser = stdSysvar, eCheckinNum = stdSysvar, stdUserDefine = stdSysvar, E_STD_updateTs = stdSysvar,
+        E_STD_Tree = stdTree, E_STD_TreeView = stdTree, E_STD_TreeView2 = stdTree, E_STD_member = stdList,
+        E_STD_member_AccordBm = stdDynamic, E_STD_filter_AccordBm = stdDynamic,
+        E_STD_Signature = stdSignature, Stamp = stdSignature, stdChapter = stdSignature, ES_FormControl = stdFormControl,
+        DateType = 13, E_STD_date = DateType,
+        xdbSign = stdSignature, escasepictype_2ddecode = std2dBarcode,
+        xdbExcel = 14, // a picture standard whose pictures are compressed before they are shown
     }
 
     //时间单位
@@ -408,6 +420,7 @@ namespace CLDBCommon
         /// ordering by value does not order by length.
         /// </summary>
         tuQuarter = 8, //季度
+        Minutes = tuMinute, // the case book's timed queries
         tuCustom = 9, //自定义
         Day = tuDay,
         ESSCHE_CYCLE4 = tuDay,

@@ -72,6 +72,10 @@ namespace ESBasic.RuleConfigExp
         eEdCel_ToUrl = eLinkToURL, eEdCel_ToTmp_Column = eLinkToRt, eEdCel_ToTmp_RowCol = eLinkOptionalRt, eEdCel_ToDisc_ForceFillCol = eLinkToNetDisk, TRANS_LINKTYPE_URL = eLinkToURL, TRANS_LINKTYPE_RT = eLinkToRt, TRANS_LINKTYPE_IMGRT = eLinkOptionalRt, TRANS_LINKTYPE_IMGNET = eLinkToNetDisk, NoLink = enolink, RtLink = eLinkToRt, MultyLink = eLinkOptionalRt, OuterLink = eLinkToURL, OuterWebLink = eLinkToURL,
         eXlLinkIsUrl = eLinkToURL,
         FileObj = eLinkToNetDisk, // ObmeNix's spelling: a file object
+        // The case book's and facade's names: a link to a template, to one of several, to the disk; no link.
+        LinkToSys = eLinkToRt, eXlLinkIsMax = eLinkOptionalRt, LinkIsShopDOPUS = eLinkToNetDisk, eHori = enolink,
+        // A fixed (formula) link, set again when a case opens (XlCaseBook's three names).
+        fix = 5, cell_frm = fix, AdoAutoIncrement = fix, E_LT_cellset = fix,
     }
 
     public enum Enum_ListApplyTo
@@ -213,6 +217,9 @@ namespace ESBasic.RuleConfigExp
         matchOrAppendDisplayValue = esFillOpMatchWith,
         replace_replaceAll = esFillOpSetOption,
         replace_replaceSame = esFillOpSetOption,
+        // The case book's fill operations: delete, no change, modify, fill data only, by column, clear, line scan.
+        DeleteX = 5, NoChg = 6, modify = 7, onlyFillData = 8, rulefill_byColumn = 9, rulefill_Clear = 10, rulefill_LineScan = 11,
+        roInitData = rulefill_Clear, // the case book's initial data clears the table
     }
 
     /// <summary>
@@ -259,6 +266,7 @@ namespace ESBasic.RuleConfigExp
         ntyEmail = eRuleMail,
         delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
         newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
+        TiggerInsDt = eRuleInsDetail, ProcedureRun = eRuleProcedureExec, // the case book's
     }
 
     public enum Enum_ScenarioLayout
@@ -447,6 +455,8 @@ namespace ESBasic.RuleConfigExp
         修改 = eFill_Upd,
         // VeltaVia's case book: the query rules of a new, a read-only and a modified case
         esro_Add = eFill_New, esro_Modify = eFill_Upd, qryOnNew = eFill_New, qryOnReadOnly = eFill_ReadOnly, qryOnModify = eFill_Upd,
+        // The case book's (Enum_RuleOpFlag) ops of a rule that another application controls, and of one run when it returns.
+        roControlapp = 10, roAppReturn = 11,
     }
 
     /// <summary>
@@ -511,6 +521,8 @@ namespace ESBasic.RuleConfigExp
         Longitude,
         Latitude,
         FileFromUrl,
+        // The case book's names
+        Extension = FileExt, Size = FileLength, Time = UpdateTime, base64Desc = Base64, FIELDPROP_MD5 = MD5, FIELDPROP_SIZE = FileLength, FIELDPROP_CONTENT = Base64,
     }
 
     public enum MbMenuType
