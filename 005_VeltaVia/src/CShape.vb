@@ -300,6 +300,25 @@ Public Class CShape
         Return e.OuterXml
     End Function
 
+    ''' <summary>The node's Shape element as the workflow designer saves it (frmDgn_wf) and Uo_BaseGraphic.XmlToGraphic
+    ''' reads it back: position and size at the zoom given, which the reader divides out.</summary>
+    Public Function Graphic(zoom As Single) As String
+        Dim e As XmlElement = New XmlDocument().CreateElement("Shape")
+        Dim inv As CultureInfo = CultureInfo.InvariantCulture
+        e.SetAttribute("Key", Key)
+        e.SetAttribute("x", (m_left * zoom).ToString(inv))
+        e.SetAttribute("y", (m_top * zoom).ToString(inv))
+        e.SetAttribute("width", (m_width * zoom).ToString(inv))
+        e.SetAttribute("height", (m_height * zoom).ToString(inv))
+        e.SetAttribute("Text", Text)
+        e.SetAttribute("Style", CStr(Style))
+        e.SetAttribute("Selected", CStr(Selected))
+        e.SetAttribute("ImgPath", ImgPath)
+        e.SetAttribute("TextAlign", CStr(CInt(TextAlign)))
+        e.SetAttribute("sLines", Lines)
+        Return e.OuterXml
+    End Function
+
     Public Function MakeStyleXml(font As Object, color As Object, bgcolor As Object) As String
         Dim doc As New XmlDocument()
         Dim e As XmlElement = doc.CreateElement("style")

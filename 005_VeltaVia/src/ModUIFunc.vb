@@ -169,6 +169,9 @@ Module ModUIFunc
 End Module
 
 Module ModUiExpFunc
+    ''' <summary>Separates the names of the update rules the rule picker gives (frmRun_RuleSel), as XlCaseBook.ExecURule splits them.</summary>
+    Public ReadOnly TMP_SPLIT_CHR As String = Chr(1)
+
     Public Sub ClickBtn_RuleSaveAs(ByRef f As Form, ByRef rule As cRuleQry, _
                                    ByVal txtName As String)
         Dim msg As String, msgTitle As String, defaultV As String

@@ -17,9 +17,9 @@ Public Class frmDgn_RuleQuery_Fld_Simple
         eFldId = 3
     End Enum
 
-    Private m_oESTab As ESBaseTable.ESRtTable
-    Private m_oFillSet As ESBaseFunc.ESRuleQry_FillSet 
-    Private m_oOutFillSet As New ESBaseFunc.ESRuleQry_FillSet 
+    Private m_oESTab As ESRtTable
+    Private m_oFillSet As ESRuleQry_FillSet 
+    Private m_oOutFillSet As New ESRuleQry_FillSet 
     Private m_sSourceTables As String = ""
     Private m_iTypeRequired As Enum_ExpDataType
     Private m_oExp As New cExpressionWrapper
@@ -33,11 +33,11 @@ Public Class frmDgn_RuleQuery_Fld_Simple
     ''' Blocks until the dialog closes. outfillSet is filled only by btnOk, so after Cancel or
     ''' closing it is an empty set.
     ''' </summary>
-    Public Function ShowAndReturn(ByVal tab As ESBaseTable.ESRtTable, _
-                                  ByVal fillSet As ESBaseFunc.ESRuleQry_FillSet, _
+    Public Function ShowAndReturn(ByVal tab As ESRtTable, _
+                                  ByVal fillSet As ESRuleQry_FillSet, _
                                   ByVal sourceTables As String, _
                                   ByVal typeRequried As Enum_ExpDataType, _
-                                  ByRef outfillSet As ESBaseFunc.ESRuleQry_FillSet, _
+                                  ByRef outfillSet As ESRuleQry_FillSet, _
                                   Optional ByVal caxDocType As Integer = -1, _
                                   Optional ByVal caxXmlStr As String = "", _
                                   Optional ByVal IsWordTmp As Boolean = False _
@@ -89,7 +89,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
             ' Fields with no saved mapping are appended after the saved rows. Dictionary lookup is
             ' case-sensitive even under Option Compare Text.
             For i As Integer = 0 To m_oESTab.Fields.Count - 1
-                Dim fld As ESBaseTable.ESRtField = m_oESTab.Fields.Item(i)
+                Dim fld As ESRtField = m_oESTab.Fields.Item(i)
                 If Not ht.ContainsKey(fld.Name) Then
                     grdDest.RowCount += 1
                     With fld

@@ -949,12 +949,12 @@ errTrap_Renamed:
         Dim key As String
         Dim sFkey As String
 
-        key = TvNodeKey.NodeKey(CESEnum_TvNodeType.NodView, classId)
+        key = TvNodeKey.NodeKey(CESEnum_TreeNode.NodView, classId)
 
         If superId = 0 Then
-            sFkey = TvNodeKey.NodeKey(CESEnum_TvNodeType.NodView)
+            sFkey = TvNodeKey.NodeKey(CESEnum_TreeNode.NodView)
         Else
-            sFkey = TvNodeKey.NodeKey(CESEnum_TvNodeType.NodView, superId)
+            sFkey = TvNodeKey.NodeKey(CESEnum_TreeNode.NodView, superId)
         End If
 
         tv.AddNode(key, name, sFkey, DesignKey.NodeIcon(CESEnum_BaseTreeNode.NodViewClass), "", False, False, False, Nothing)

@@ -54,6 +54,14 @@ Public Enum CESEnum_TabStyle
     iTypeTableRemedy = byCol
     predefinedType = simple
 
+    ''' <summary>The rule and workflow dialogs: the main form's fields (frmDgn_RuleWord_Fill, frmDgn_wfTask's deadline fields),
+    ''' a chart, which frmDgn_Rule_TableOnTmp leaves out of a rule's tables, and a document table, whose first column
+    ''' frmDgn_RuleQuery_Fld_Simple draws narrower: no table of this version has those two.</summary>
+    UserBasic = simple
+    NumStyle = simple
+    ESTab_Chart = 5
+    eRtStyleEDMS = 6
+
     ''' <summary>The table and rule dialogs' names: a cross table (eBhTabSZ, esTDhTwo, a matrix, a group), a fixed one (eBhTabFZ),
     ''' one extending down, right or both ways.</summary>
     eBhTabSZ = cross

@@ -427,7 +427,7 @@ EventErr:
                 If m_oRule.FilterCond <> "" Then
                     oExp.Conn(g_newConnState)
                     oExp.setRt(m_sRtId)
-                    oExp.removeDt(sId_del, m_oRule.FilterCond, CESDgnRules.ESDGNR_EXP_FLT)
+                    oExp.removeDt(sId_del, m_oRule.FilterCond, Enum_ExpDataType.esDTypeLogic)
                 End If
                 If m_oRule.FillManner.Count > 0 Then
                     ' Walks backwards so RemoveAt does not shift entries that have not been

@@ -412,10 +412,10 @@ H:
         Next
 
         ' A new task turns on notice 5, and also notice 6 when Feature is at least
-        ' COMM_TRADE_OFFICE, overriding anything loaded above.
+        ' APPSwitch (the WeChat and DingTalk apps), overriding anything loaded above.
         If m_bNew Then
             chkIfMsg5.Checked = True
-            If g_newConnState.loginInfo.Feature >= COMM_TRADE_TYPE.COMM_TRADE_OFFICE Then
+            If g_newConnState.loginInfo.Feature >= Enum_Feature.APPSwitch Then
                 chkIfMsg6.Checked = True
             End If
         End If

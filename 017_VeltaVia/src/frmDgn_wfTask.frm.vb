@@ -202,6 +202,46 @@ L1:
         EchoError(Err.Number, Err.Description, "", True, 0)
         Resume L0
     End Sub
+    ''' <summary>
+    ''' 保存期限设置和催告设置: the deadline and reminder inputs back into the task, as EditDeadLine shows them.
+    ''' </summary>
+    Private Sub AddDeadLine()
+        With m_oWfTask.DLType
+            If _optDlType_1.Checked Then
+                .IfDeadLine = CESEnum_wfdlType.TimeUnit
+                .TdUnit = _cboDlUnit_0.ItemData
+                .TdNum = Val(_txtDlNum_0.Text)
+            ElseIf _optDlType_2.Checked Then
+                .IfDeadLine = CESEnum_wfdlType.EndByXxTime
+                .DlTime = dtDlDay.Value.Date + dtDlTime.Value.TimeOfDay
+            ElseIf _optDlType_3.Checked Then
+                .IfDeadLine = CESEnum_wfdlType.EndByXxDay
+                .TdUnit = _cboDlUnit_1.ItemData
+                .TdNum = Val(_txtDlNum_1.Text)
+                .DlTime = dtDlTime1.Value
+                If .TdUnit = CESEnum_wftimeUnit.Month Then .DlDay = cboDlDay.ItemData
+                If .TdUnit = CESEnum_wftimeUnit.Week Then .DlWk = cboDlWk.ItemData
+            ElseIf _optDlType_4.Checked Then
+                .IfDeadLine = CESEnum_wfdlType.EndByFld
+                .DlRtfId = cboDlFld.ItemData
+            Else
+                .IfDeadLine = CESEnum_wfdlType.NoneLimit
+            End If
+            If Not chkRemind.Checked Then
+                .IfRemind = CESEnum_wfrmdManner.noRemind
+            ElseIf _optRemind_1.Checked Then
+                .IfRemind = CESEnum_wfrmdManner.IfRemindMoreThanOnce
+            Else
+                .IfRemind = CESEnum_wfrmdManner.IfRemindOnce
+            End If
+            .RmdUnit = _cboRemind_0.ItemData
+            .RmdNum = Val(_txtRemind_0.Text)
+            .ReUnit = _cboRemind_1.ItemData
+            .ReNum = Val(_txtRemind_1.Text)
+            .AutoCommit = chkAutoSubmit.Enabled And chkAutoSubmit.Checked
+        End With
+    End Sub
+
     Private Sub AddNotices()
         Dim nt As CESType_wftNotice
         ' Notices are rebuilt from scratch in this order: create, terminate, commit, reminder,

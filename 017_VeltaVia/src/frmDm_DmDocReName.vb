@@ -78,7 +78,7 @@ Public Class frmDm_DmDocReName
                 Exit Sub
             End If
 
-            GetFileNameAndExt(fileName, fileName, m_oDoc.ext, m_oDoc.caxDocType = CaxDocTypeEnum.eLink)
+            GetFileNameAndExt(fileName, fileName, m_oDoc.ext, m_oDoc.caxDocType = CaxDocTypeDm.ctdmProe)
 
             If m_oDoc.Rename(Me.txtDocName.Text, Me.txtFileName.Text) = False Then
                 EchoError(m_oDoc)

@@ -32,6 +32,7 @@ public enum CESENUM_DMLOG_OBJTYPE : int {
     ESc_DMLOG_PS_KEY = kObjIsDoc,
     // VeltaVia's document dialogs
     COBJTYPE_DOC = kObjIsDoc, DMLOG_OBJTYPE_DOC = kObjIsDoc, Doc = kObjIsDoc, DMLOG_OBJTYPE_FOLDER = kObjIsFolder,
+    DMLOG_OBJTYPE_REV = kObjIsBaseLine, // the document log of a revision (frmDm_showDmLogs)
 }
 public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpUnknow = 0,
@@ -47,6 +48,9 @@ public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpOnlineOpen = 10,
     // VeltaVia's document log (frmDm_showDmLogs)
     DMLOG_OPTYPE_CANCELCHECKOUT = kDmLogOpCancelCheckOut, DMLOG_OPTYPE_CHECKIN = kDmLogOpCheckIn, DMLOG_OPTYPE_CHECKOUT = kDmLogOpCheckOut, DMLOG_OPTYPE_DELETE = kDmLogOpDelete, DMLOG_OPTYPE_UPDATE = kDmLogOpUpdate,
+    DMLOG_OPTYPE_INSTOREASBROWSE = kDmLogOpAdd,
+    // the document log's storing as a link, freezing and unfreezing (frmDm_showDmLogs), which this version logs for no document
+    DMLOG_OPTYPE_INSTORELINK = 11, DMLOG_OPTYPE_FREEZE = 12, DMLOG_OPTYPE_UNFREEZE = 13,
 }
 public enum CESEnum_AclType : int {
     CreDir = 1,
@@ -202,6 +206,7 @@ public enum CESEnum_BaseType : int {
     cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
     // Another version's base types, which this version stores for no field (an integer, a time, a boolean, the choices).
     IntBType = 201, TimeBType = 202, BoolBType = 203, 单选 = 204, 多选 = 205,
+    eBhBoolean = BoolBType, // the query rule's fields (frmDgn_RuleQry_Fld)
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -1304,6 +1309,8 @@ public enum CESEnum_TabStyle : int {
     stROW = byRow,
     // VeltaVia's case book: tables extending by rows or by columns
     rows = byRow, cols = byCol,
+    // the new-case rule's fill (frmDgn_RuleCase_Fill, as VeltaVia's own CESEnum_TabStyle has it), the workflow task's main-form fields (frmDgn_wfTask)
+    esTDhTwo = cross, enuFld_Tab = simple,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
@@ -1400,4 +1407,5 @@ public enum CESEnum_TreeStyle : int {
     cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
     // the tree picker's names (frmRun_PopTree): the code tree and the parent-key tree, whose keys it may return
     IDNumberSelectOnlyOnRoot = keylens, ValueSetTree_One = selfprop,
+    ESDtl_Tree_Type_List = multiflds, // the pick list's tree shown as a list of its level fields (frmRun_PopList)
 }

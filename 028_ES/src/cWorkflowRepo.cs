@@ -598,6 +598,21 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// The enabled rules of template rtId as a task's rule list (the workflow task dialog's read and write grids): type,
+    /// id, name and options, joined by "+" as the dialog shows them; null when the rules can't be read.
+    /// </summary>
+    public cWftRules GetAllRules(string rtId)
+    {
+        cRules rules = GetAllRules(rtId, false);
+        if (rules == null)
+            return null;
+        cWftRules list = new cWftRules();
+        foreach (cRuleBase r in rules)
+            list.Add(new CESType_wftRule { RuleType = r.RuleType, RuleId = r.RuleId, RuleName = r.RuleName, RuleOp = (r.Op ?? "").Replace(",", "+") });
+        return list;
+    }
+
+    /// <summary>
     /// The fields of template rtId as data-transfer targets, one a field (its table's name, its id and name), as the
     /// transfer and joint task dialogs list them; null when the tables can't be read.
     /// </summary>

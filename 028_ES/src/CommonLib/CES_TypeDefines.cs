@@ -175,7 +175,7 @@ namespace CommonLib
         // the workflow designer's names (frmDgn_wfTask*)
         enuScope_Actor = Actor, enuScope_Field = byField, enuScope_Role = job, enuScope_User = User, AuthByFld = byField, AuthByPerson = User, AuthByRole = job, AuthByStep = Actor,
         // the workflow designer's names (frmDgn_wf)
-        wfScopeType_Role = job, wfScopeType_Rtf = byField,
+        wfScopeType_Role = job, wfScopeType_Rtf = byField, wfScopeType_RoleType = Actor,
     }
 
     /// <summary>
@@ -191,6 +191,8 @@ namespace CommonLib
         None = -1,
         // the workflow designer's names
         enuAuth_Manual = Assign,
+        // the workflow designer's names of the type that takes no scopes (frmDgn_wf, frmDgn_wfTask*)
+        wfAuthAll = Assign, ALL_FREE = Assign, EsRelation = Assign, AuthByCom = Assign,
     }
 
     //消息提示方式
@@ -206,6 +208,8 @@ namespace CommonLib
         wxAndding,
         // the notice designer's numbered kinds (frmDgn_TmpNotice, frmDgn_CustomNotice)
         Notice1 = Todo, Notice2 = deadLine, Notice3 = done, Notice4 = sms, Notice5 = news, Notice6 = wxAndding,
+        // the task dialog's six notices in the same order (frmDgn_wfTask), and the confirmation notice (frmDgn_CustomNotice)
+        enuMsg_Create = Todo, enuMsg_Terminate = deadLine, enuMsg_Commit = done, enuMsg_Reminder = sms, enuMsg_Penalty = news, enuMsg_Remind = wxAndding, EW_NT_ModItem_Memo_Confirm = done,
     }
 
     public enum CESEnum_wiType
@@ -303,9 +307,11 @@ namespace CommonLib
         IvAndTp,
         fldtime,
         // the workflow designer's names
-        NONE_DEAD_LINE = noDeadline, NoneLimit = noDeadline, DEAD_DURATION = Interval, EndByXxDay = Interval, DEAD_DAY_TIME = timePoint, EndByXxTime = timePoint, EndByFld = fldtime,
+        NONE_DEAD_LINE = noDeadline, NoneLimit = noDeadline, DEAD_DURATION = Interval, EndByXxDay = IvAndTp, DEAD_DAY_TIME = timePoint, EndByXxTime = timePoint, EndByFld = fldtime,
         // the workflow designer's names (frmDgn_wf)
         wfDL_None = noDeadline, wfDL_Days = Interval, wfDL_Time = timePoint, wfDL_DayTime = IvAndTp, wfDL_byField = fldtime,
+        // the task dialog's deadline choices (frmDgn_wfTask): after a time, and by period at a time point
+        TimeUnit = Interval, DEAD_EVENTS = IvAndTp,
     }
 
     /// <summary>
@@ -325,6 +331,8 @@ namespace CommonLib
         joint = JointTask,
         /// <summary>frmDgn_wfIn's name of the other task it edits beside the embedded one: the task to the end node.</summary>
         eWfNodeType = TermTask,
+        // the task dialog's types (frmDgn_wfTask): 0 a person's task, 1 an automatic one, 2 a sub-process
+        Physical = normalTask, AUTO_TASK = startTask, enuTaskType_PersonalVariable = startTask, PROC = transTask, enuTaskPayProc = transTask,
     }
 
     // 业务记录状态
@@ -368,6 +376,8 @@ namespace CommonLib
         step_not_leaveword = Exclusive,
         // VeltaVia's facade
         eWftcConcurrent = parallel,
+        // the workflow designer's names: the task dialog's three options in order, a copied task (frmDgn_wf)
+        AllAgree = Exclusive, MajAgree = MultiFill, AnyAgree = parallel, enuCommitCo = Exclusive, enuCommitAnyCo = MultiFill, enuSerialCo = parallel, wfCo_Copy = parallel,
     }
 
     public enum CESEnum_DBCheckType

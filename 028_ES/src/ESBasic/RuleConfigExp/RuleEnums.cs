@@ -29,6 +29,8 @@ namespace ESBasic.RuleConfigExp
         逻值 = esDTypeLogic,
         // the rule, view and notice dialogs' names for an expression's type
         ExpBoolean = esDTypeBoolean, EES_Boolean = esDTypeBoolean, ES_TypeBool = esDTypeBoolean, enumBoolean = esDTypeBoolean, ACNT是否 = esDTypeBoolean, esLogical = esDTypeLogic, eBhLexp = esDTypeLogic, esDT_STRING = esDTypeString, esTypeString = esDTypeString, eExp_String = esDTypeString, esETxt = esDTypeString, ES_TypeInt = esDTypeNum, ExpReturnInteger = esDTypeNum, esExpUnknow = esDTypeNone, eBhExp = esDTypeVar,
+        // the detail, SMS/mail and update rules' filter and run conditions (frmDgn_RuleDet, frmDgn_RuleInsSysDT, frmDgn_RuleUpd)
+        EXP_D_TABLE = esDTypeLogic, ExpDt_NoIns = esDTypeLogic, esExpDtSys_Cls_Str_Num = esDTypeLogic,
     }
 
     /// <summary>
@@ -213,6 +215,7 @@ namespace ESBasic.RuleConfigExp
         matchOrAppendDisplayValue = esFillOpMatchWith,
         replace_replaceAll = esFillOpSetOption,
         replace_replaceSame = esFillOpSetOption,
+        eFopNull = esFillOpSetVal, // the query rule's fields (frmDgn_RuleQry_Fld)
     }
 
     /// <summary>
@@ -259,6 +262,14 @@ namespace ESBasic.RuleConfigExp
         ntyEmail = eRuleMail,
         delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
         newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
+        // the rule dialogs of VeltaVia: the SMS, mail and user-defined rules (frmDgn_Rules, frmDgn_RuleInsSysDT, its batch
+        // dialog), the detail rules' batch and table dialogs, the template picker, the workflow task's read grid
+        insSysDT = eRuleUser, ntyMobile = eRuleMessage, para_Down = eRuleSms, para_Up = eRuleMail, Table_Ru = eRuleUser,
+        Enum_RuleType_BaseFillIn = eRuleSms, Enum_RuleType_BaseValid = eRuleMail, Enum_RuleType_BaseListFilter = eRuleUser,
+        ueSql_Del = eRuleDelDetail, ueSql_Ins = eRuleInsDetail, RT_UpD_TabOnTmp_Cond = eRuleInsDetail, RT_CalcCol_Exp = eRuleDelDetail,
+        Rt_Expr_Tmp = eRuleNewCase, Rt_Expr_TmpWord = eRuleNewWord, enmRtRead = eRuleQry, enmRtCreateable = eRuleQrySimple,
+        /// <summary>The template picker's choice of a folder (frmDgn_Rule_SelTmp's title); no rule of this version has it.</summary>
+        Rt_Expr_Dir = 31,
     }
 
     public enum Enum_ScenarioLayout
@@ -405,6 +416,8 @@ namespace ESBasic.RuleConfigExp
         RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
         // the template properties' lock expression (frmDgn_TmpProp)
         esOnlyUse4Esp = esLockExp,
+        // the query rule's field defaults and CAX reader spec (frmDgn_RuleQry_Fld, frmDgn_RuleQuery_Fld_Simple)
+        eCaxFile = esRuleFill, eSrcLookup = esRuleFill,
     }
 
     public enum Enum_esRuleOp
