@@ -256,7 +256,9 @@ namespace ESBasic.RuleConfigExp
         qry = eRuleQry,
         upd = eRuleUpd, esRuleUpdate = eRuleUpd,
         newcase = eRuleNewCase, esRuleType_NewCase = eRuleNewCase, T_RULE_NEWCASE = eRuleNewCase,
-        ins = eRuleInsDetail, insdetail = eRuleInsDetail, g_iRtInsDet = eRuleInsDetail,
+        ins = eRuleInsDetail, g_iRtInsDet = eRuleInsDetail,
+        // frmDgn_Rules: a query type with no node of its own (its count map needs it apart from ins; its batch is the query's)
+        insdetail = eRuleQrySimple,
         delDetail = eRuleDelDetail, g_iRtDelDet = eRuleDelDetail,
         ntySms = eRuleSms,
         ntyEmail = eRuleMail,
