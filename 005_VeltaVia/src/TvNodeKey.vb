@@ -42,6 +42,14 @@ Public Class TvNodeKey
 	End Function
 
 	''' <summary>
+	''' A node's key under an owner id: "x" + type + "_" + id + "_" + key; an id below 0 (none, as the dictionary
+	''' dialog's menu path gives it) leaves the key alone, so that the node is the one NodeKey(tp, key) names.
+	''' </summary>
+	Friend Shared Function NodeKey(ByVal tp As Integer, ByVal id As Integer, ByVal key As String) As String
+		Return NodeKey(tp, If(id < 0, key, id & "_" & key))
+	End Function
+
+	''' <summary>
 	''' 从节点key中拆分出类型及原来的key.
 	''' </summary>
 	''' <param name="tvKey"></param>

@@ -47,6 +47,15 @@ Public Enum CESEnum_TabStyle
     ''' <summary>frmDgn_FldProp's name of style 2 ("2集成表").</summary>
     ChildTable = byRow
 
+    ''' <summary>The table and field standard dialogs' names (frmDgn_Tables, frmDgn_FldStds): a one-record table (an
+    ''' appended form, a header table whose fields ids bind to), one extending right, and a cross table of heads and cells.</summary>
+    OTS_Append = simple
+    Appendix = simple
+    enumTRTab = simple
+    cCESingleSheetDyn = byCol
+    cesCombo = cross
+    FrmTab = cross
+
     ''' <summary>ModMain_CBase's names: a table of row and column heads with values (cross), fields side by side
     ''' extending down (byRow) or stacked extending right (byCol), and a single-record table (simple).</summary>
     seriesType = cross

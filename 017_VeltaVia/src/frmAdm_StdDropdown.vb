@@ -208,7 +208,7 @@ ErrH:
     End Sub
     Private Sub CmdExpression_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdexpression.Click
         Dim Exp As String = Trim(txtcondition.Text)
-        Call InputExp(Exp, False, esDT_Any, esExp_Condition, esDT_Any, cboDatatables.Text, "", "", False, 0, "", "")
+        Call InputExp(Exp, False, Enum_ExpDataType.Any, Enum_esExpUseFor.esStdWhere, Enum_ExpDataType.Any, cboDatatables.Text, "", "", False, 0, "", "")
         ' txtcondition is read-only, so this expression dialog is the only way to edit the filter.
         If Exp <> txtcondition.Text Then
             txtcondition.Text = Exp

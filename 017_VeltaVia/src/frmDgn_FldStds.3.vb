@@ -68,7 +68,7 @@ Partial Friend Class frmDgn_FldStds
                     oBind = m_oRf.FldIdBinds.Item(i)
                     ' Only rows filled from another field are overwritten from the grid. Other
                     ' rows are added back as they were loaded.
-                    If grdAutoId.Text(i, 4) = IdBindType.IdSrc_OtherFld Then '关联字段的填充
+                    If grdAutoId.Text(i, 4) = CESEnum_IdPartType.EsIdPartRtfFld Then '关联字段的填充
                         If grdAutoId.Text(i, 6) = "" Then '没有关联的字段
                             RaiseError(25684, "")
                         End If

@@ -656,7 +656,7 @@ ErrorHandler:
         End If
 		
 		oRuleRepo.Connect(g_newConnState)
-		oFilts.SuperRuleType = ESCore.ModuleBase.Consts.DB.CESType_FilterRule.CesSuperRuleType.Rt
+		oFilts.SuperRuleType = CustRuleType.RULE_ALL_CUST
 		oFilts.rtIds = oTmp.RtId
 		oRules = oRuleRepo.GetAll(oFilts)
 		If oRules Is Nothing Then Err.Raise(oRuleRepo.ErrNumber, , oRuleRepo.ErrDescription)
@@ -821,7 +821,7 @@ ErrorHandler:
         End If
 		
 		oRuleRepo.Connect(g_newConnState)
-		oFilts.SuperRuleType = ESCore.ModuleBase.Consts.DB.CESType_FilterRule.CesSuperRuleType.Rt
+		oFilts.SuperRuleType = CustRuleType.RULE_ALL_CUST
 		oFilts.rtIds = oTmp.RtId
 		oRules = oRuleRepo.GetAll(oFilts)
 		If oRules Is Nothing Then Err.Raise(oRuleRepo.ErrNumber, , oRuleRepo.ErrDescription)

@@ -313,7 +313,7 @@ L0:
 			For i = oRootNodeList.Count - 1 To 0 Step -1
 				oTmpDelNode = oRootNodeList(i)
 				sNodeUserId = oTmpDelNode.Attributes.GetNamedItem(CStr(CESEnum_xmlAttr.LockByUser)).InnerText
-				sUserIds = oUserRepo.GetUserIds(sNodeUserId)
+				sUserIds = oUserRepo.GetUserIdsInApp(sNodeUserId)
 				If String.IsNullOrEmpty(sUserIds) Then
 					oTmpDelNode.ParentNode.RemoveChild(oTmpDelNode)
 				Else

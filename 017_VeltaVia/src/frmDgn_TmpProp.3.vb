@@ -7,7 +7,7 @@ Partial Public Class frmDgn_TmpProp
 
 #Region "模版授权"
     ''' <summary>
-    ''' Column order here must match the value order in SetAciToGrd_: 32 columns for 32 values.
+    ''' Column order here must match the value order in SetAciToGrd_: 32 columns for 32 values, then the hidden print and automatic rights (CESEnum_GrdCol.PrtAuth …).
     ''' Zero-width columns still hold values the row needs.
     ''' </summary>
     Private Sub InitGrdRole()
@@ -46,6 +46,9 @@ Partial Public Class frmDgn_TmpProp
             .AddCol(WAC_DSPL_CLE_TMP_ITEM_ASN_PII_IDT, 0)
             .AddCol(WAL_CLE_TMP_ITEM_FRM_SEL_FLD, 0)
             .AddCol(WAC_DSPL_CLE_TMP_ITEM_ASN_PII_BY, 0)
+            For Each col As String In {"PrtAuth", "PrtAuthShow", "IfAutoAuth", "AutoAuth", "AutoPrint", "AutoDelete", "AutoCopy", "AutoRule", "TransRule"}
+                .AddCol(col, 0, If(col = "IfAutoAuth" OrElse col = "AutoRule", Ocx11.MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox, Ocx11.MyGrid.CESEnum_GridColEditStyle.eStyleGeneral))
+            Next
             ' Freezes column 1 so the assigned role or user name stays in view while scrolling.
             .Columns(1).Frozen = True
         End With

@@ -41,6 +41,17 @@ Partial Public Class frmDgn_TmpProp
         ExpSpec
         ExpDesc
         AuthType                '32
+        ' The print rights (the departments a right may print for, and their names) and the automatic rights that
+        ' frmDgn_TmpProp.5's handlers keep; hidden columns after the 32 of SetAciToGrd_.
+        PrtAuth
+        PrtAuthShow
+        IfAutoAuth
+        AutoAuth
+        AutoPrint
+        AutoDelete
+        AutoCopy
+        AutoRule
+        TransRule
     End Enum
 
     ''' <summary>

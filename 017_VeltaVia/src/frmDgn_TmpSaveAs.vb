@@ -1442,7 +1442,7 @@ ErrHandle:
                 ' Field properties are written to the new table found by its NEWNAME, which is why
                 ' NEWNAME was stamped on every table node.
                 l_Dt = m_oTabs.Item(oTabNode.GetAttribute("NEWNAME"))
-                If Not m_oRttRepo.FldPropFromSXml(oTabNode.OuterXml, l_Dt) Then
+                If Not m_oRttRepo.FldPropFromSXml(oTabNode.OuterXml, "", l_Dt) Then
                     Err.Raise(m_oRttRepo.ErrNumber, , m_oRttRepo.ErrDescription)
                 End If
 

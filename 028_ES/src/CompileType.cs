@@ -202,6 +202,10 @@ public enum CESEnum_BaseType : int {
     cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
     // Another version's base types, which this version stores for no field (an integer, a time, a boolean, the choices).
     IntBType = 201, TimeBType = 202, BoolBType = 203, 单选 = 204, 多选 = 205,
+    // The table and standard dialogs' names (frmDgn_Tables, frmDgn_FldStds, frmDgn_TmpAuth): a barcode's and a user's
+    // text; and another version's control, sound, video and domain fields, which this version stores for no field.
+    cCEBarCode = esBaseTypeString, ES_FldUser = esBaseTypeString,
+    Ocx = 206, Sound = 207, Video = 208, BT_RtfDomain = 209,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -1374,6 +1378,11 @@ public enum CESEnum_TmpReadScope : int {
     servingDeptAndSubDept = 8,
     sameRole = 9,
     ChargerAndMe = Self, // the template properties' default for a new right (frmDgn_TmpProp)
+    // The template rights dialog's list (frmDgn_TmpAuth), in its order: all, the same department or organisation, one's
+    // own; a role's served department or organisation and same role; the sub-departments; by the data (its conditions).
+    ES_WfpAbolish = All, ES_WfpReject = sameDept, ES_WfpRetired = sameOrg, ES_WfpAccel = Self,
+    ES_WfpSubmited = servingDept, ES_WfpInProc = servingOrg, ES_WfpRefused = sameRole,
+    ES_UsrBySub = ownOrgAndSubDept, ES_UsrByExpr = byData,
 }
 public enum CESEnum_TmpWordNamingRule : int {
     /// <summary>
@@ -1400,4 +1409,6 @@ public enum CESEnum_TreeStyle : int {
     cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
     // the tree picker's names (frmRun_PopTree): the code tree and the parent-key tree, whose keys it may return
     IDNumberSelectOnlyOnRoot = keylens, ValueSetTree_One = selfprop,
+    // the field standard dialog's names (frmDgn_FldStds), in order
+    enumTableTree = multiflds, enumLeafSel = keylens, enumPathSel = selfprop,
 }

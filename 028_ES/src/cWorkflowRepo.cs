@@ -581,6 +581,59 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
+    /// Builds template rtId's workflow from a workflow's XML (the workFlow element cWorkflow.ToXml writes, alone or inside
+    /// a wrapper, as a template's save-as and import hand it on) and saves it: the process, its tasks (loaded against
+    /// the template's tables, the roles, departments and rules; with convert, the tasks' transfer sources are read as
+    /// ids) and its diagram. A workflow the template has already is loaded over.
+    /// </summary>
+    public bool FromSXml(string xml, string rtId, bool convert)
+    {
+        ClearErr();
+        try
+        {
+            System.Xml.XmlDocument doc = new System.Xml.XmlDocument();
+            doc.LoadXml(xml);
+            System.Xml.XmlElement el = doc.DocumentElement;
+            if (el.Name != "workFlow")
+                el = (System.Xml.XmlElement)el.SelectSingleNode(".//workFlow");
+            if (el == null)
+                throw new Exception("Error in cWorkflowRepo.FromSXml: no workFlow element");
+
+            cWorkflow wf = GetOne(rtId) ?? new cWorkflow();
+            ClearErr();
+            wf.RtId = rtId;
+            wf.PName = Pubfunc.getNodeAttr(el, "pName", "");
+            wf.PDesc = Pubfunc.getNodeAttr(el, "pDesc", "");
+            wf.ShowAll = Pubfunc.getNodeAttr(el, "showAll", 0) != 0;
+            wf.Enable = Pubfunc.getNodeAttr(el, "enable", 0) != 0;
+
+            ESRtTableRepo tabRepo = new ESRtTableRepo();
+            tabRepo.JoinTrans(this);
+            ESRtTables rts = tabRepo.GetAll(rtId);
+            if (rts == null) throw new Exception(tabRepo.ErrDescription);
+            ESFramework.Core.ESRoleRepo roleRepo = new ESFramework.Core.ESRoleRepo();
+            roleRepo.JoinTrans(this);
+            ESDeptRepo deptRepo = new ESDeptRepo();
+            deptRepo.JoinTrans(this);
+            cRules rules = GetAllRules(rtId, true);
+            if (rules == null) throw new Exception(ErrDescription);
+
+            System.Xml.XmlElement tasks = (System.Xml.XmlElement)el.SelectSingleNode("Tasks");
+            if (tasks != null)
+                wf.Tasks.TasksLoad(tasks, rtId, roleRepo.GetList(false, "", false, true), deptRepo.GetList(-1, ""), rts, rules, convert);
+            System.Xml.XmlNode graphic = el.SelectSingleNode("graphic");
+            if (graphic != null)
+                wf.Graphic = graphic.OuterXml;
+            return Save(ref wf);
+        }
+        catch (Exception e)
+        {
+            SetErr(e.Message, CESEnum_ErrType.Customed);
+            return false;
+        }
+    }
+
+    /// <summary>
     /// The rules of template rtId (disabled ones too when containDisabled), that a workflow task can run.
     /// </summary>
     public cRules GetAllRules(string rtId, bool containDisabled)

@@ -62,6 +62,8 @@ namespace CommonLib
         DlgViewList = edit,
         TxzList = create,
         CreateOrOpen = showOrCreate,
+        // the hyperlink dialog's fifth way (frmDgn_FldHpl's item 4, quick entry into the linked case)
+        eEdCel_toNode = showOrCreate,
     }
 
     public enum ESClassType:int

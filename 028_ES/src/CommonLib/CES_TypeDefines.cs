@@ -465,6 +465,8 @@ namespace CommonLib
         // the field standard dialog's options 0 to 2 (frmDgn_FldStds)
         CESAIG_No = fill, CESAIG_FromBind = Save, CESAIG_FromNewId = FldChg,
         AutoIdGen_DBTrigger = fill, AutoIdGen_InitMAX = Save, AutoIdGen_BindInc = FldChg,
+        // the table dialog's (frmDgn_Table_1): an auto id's number taken on save, as the core's field import sets it; unset
+        RunSeq = Save, UnSet = fill,
     }
 
     /// <summary>

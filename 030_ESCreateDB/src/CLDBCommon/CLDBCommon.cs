@@ -90,6 +90,8 @@ namespace CLDBCommon
         ESqDelContact = esopImMsg,
         ContactToServer = esopImMsg,
         SimpleData = esopNone,
+        /// <summary>A template deleted (frmDgn_TmpOpen tells the other clients).</summary>
+        IMsgDelTmp = 14,
     }
 
     //枚举即时访问结果消息类型
@@ -390,6 +392,14 @@ namespace CLDBCommon
         Std_ValSet = stdDropdown,
         // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
         SystemVar = stdSysvar, dropdown = stdDropdown, tree = stdTree, list = stdList,
+        // The field standard and table dialogs' names (frmDgn_FldStds, frmDgn_Table_1): the barcode page's standard, the
+        // dropdown with its missing-item option, the dynamic (conditioned) standards' grid, the system variable's plain
+        // text that may refresh, the card reader's bound fields, an auto id and a multi-select list.
+        cesWebMapStd = std2dBarcode, cesMultiStd = stdDropdown, StdType_YesNo = stdDropdown, cesDataGridStd = stdDynamic,
+        StdType_OpCond = stdDynamic, EsSelValWithCascade = stdDynamic, EsTextStd = stdSysvar, cesMemoStd = stdSysvar,
+        enumStdDateTimeCollect = stdInfoCollection, CardSeq = stdAutoId, DelMultRows = stdList,
+        /// <summary>The fields an auto id may bind to (frmDgn_FldStds' id-binding list): a list kind, no standard.</summary>
+        enumIDBindFld = 13,
     }
 
     //时间单位

@@ -259,6 +259,10 @@ namespace ESBasic.RuleConfigExp
         ntyEmail = eRuleMail,
         delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
         newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
+        // The template save-as dialog's names (frmDgn_TmpSaveAs): a new case in another template, a record's update;
+        // and another version's rule kinds, which this version saves no rule of.
+        RT_CreateOtherRecord = eRuleNewCase, RT_ModifyRecord = eRuleUpd,
+        RT_ConField = 31, RT_ToAct = 32, RT_OpenLinkForm = 33, RT_OpenWill = 34, RT_Br = 35, RT_SetConfig = 36, RT_ConfigRecord = 37,
     }
 
     public enum Enum_ScenarioLayout
@@ -405,6 +409,8 @@ namespace ESBasic.RuleConfigExp
         RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
         // the template properties' lock expression (frmDgn_TmpProp)
         esOnlyUse4Esp = esLockExp,
+        // the hyperlink dialog's default value (not limited to one use) and the rights dialog's reading condition (frmDgn_FldHpl, frmDgn_TmpAuth)
+        eUseFor_SetDefault = esExpUseForUnknow, ES_EXPAUTH = esFilterOnCase,
     }
 
     public enum Enum_esRuleOp
