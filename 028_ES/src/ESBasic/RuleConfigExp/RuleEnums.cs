@@ -264,6 +264,10 @@ namespace ESBasic.RuleConfigExp
         ntyEmail = eRuleMail,
         delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
         newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
+        // The template save-as dialog's names (frmDgn_TmpSaveAs): a new case in another template, a record's update;
+        // and another version's rule kinds, which this version saves no rule of.
+        RT_CreateOtherRecord = eRuleNewCase, RT_ModifyRecord = eRuleUpd,
+        RT_ConField = 31, RT_ToAct = 32, RT_OpenLinkForm = 33, RT_OpenWill = 34, RT_Br = 35, RT_SetConfig = 36, RT_ConfigRecord = 37,
         // the rule dialogs of VeltaVia: the SMS, mail and user-defined rules (frmDgn_Rules, frmDgn_RuleInsSysDT, its batch
         // dialog), the detail rules' batch and table dialogs, the template picker, the workflow task's read grid
         insSysDT = eRuleUser, ntyMobile = eRuleMessage, para_Down = eRuleSms, para_Up = eRuleMail, Table_Ru = eRuleUser,
@@ -271,7 +275,7 @@ namespace ESBasic.RuleConfigExp
         ueSql_Del = eRuleDelDetail, ueSql_Ins = eRuleInsDetail, RT_UpD_TabOnTmp_Cond = eRuleInsDetail, RT_CalcCol_Exp = eRuleDelDetail,
         Rt_Expr_Tmp = eRuleNewCase, Rt_Expr_TmpWord = eRuleNewWord, enmRtRead = eRuleQry, enmRtCreateable = eRuleQrySimple,
         /// <summary>The template picker's choice of a folder (frmDgn_Rule_SelTmp's title); no rule of this version has it.</summary>
-        Rt_Expr_Dir = 31,
+        Rt_Expr_Dir = 38,
     }
 
     public enum Enum_ScenarioLayout
@@ -418,6 +422,8 @@ namespace ESBasic.RuleConfigExp
         RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
         // the template properties' lock expression (frmDgn_TmpProp)
         esOnlyUse4Esp = esLockExp,
+        // the hyperlink dialog's default value (not limited to one use) and the rights dialog's reading condition (frmDgn_FldHpl, frmDgn_TmpAuth)
+        eUseFor_SetDefault = esExpUseForUnknow, ES_EXPAUTH = esFilterOnCase,
         // the query rule's field defaults and CAX reader spec (frmDgn_RuleQry_Fld, frmDgn_RuleQuery_Fld_Simple)
         eCaxFile = esRuleFill, eSrcLookup = esRuleFill,
     }
