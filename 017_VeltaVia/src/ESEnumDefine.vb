@@ -50,12 +50,29 @@ Public Enum CESEnum_TabStyle
     ''' <summary>frmDgn_FldProp's name of style 2 ("2集成表").</summary>
     ChildTable = byRow
 
+    ''' <summary>The table and field standard dialogs' names (frmDgn_Tables, frmDgn_FldStds): a one-record table (an
+    ''' appended form, a header table whose fields ids bind to), one extending right, and a cross table of heads and cells.</summary>
+    OTS_Append = simple
+    Appendix = simple
+    enumTRTab = simple
+    cCESingleSheetDyn = byCol
+    cesCombo = cross
+    FrmTab = cross
+
     ''' <summary>ModMain_CBase's names: a table of row and column heads with values (cross), fields side by side
     ''' extending down (byRow) or stacked extending right (byCol), and a single-record table (simple).</summary>
     seriesType = cross
     iTypeTableDiagnose = byRow
     iTypeTableRemedy = byCol
     predefinedType = simple
+
+    ''' <summary>The rule and workflow dialogs: the main form's fields (frmDgn_RuleWord_Fill, frmDgn_wfTask's deadline fields),
+    ''' a chart, which frmDgn_Rule_TableOnTmp leaves out of a rule's tables, and a document table, whose first column
+    ''' frmDgn_RuleQuery_Fld_Simple draws narrower: no table of this version has those two.</summary>
+    UserBasic = simple
+    NumStyle = simple
+    ESTab_Chart = 5
+    eRtStyleEDMS = 6
 
     ''' <summary>The table and rule dialogs' names: a cross table (eBhTabSZ, esTDhTwo, a matrix, a group), a fixed one (eBhTabFZ),
     ''' one extending down, right or both ways.</summary>
@@ -123,7 +140,7 @@ Public Enum CESEnum_TabStyle
     E_TS_crosstab = cross
 
     ''' <summary>A combined table, which InitTables_ makes no XlTable of (no table of this version has it).</summary>
-    EST_Combine = 5
+    EST_Combine = 7
 End Enum
 
 ''' <summary>

@@ -32,6 +32,7 @@ public enum CESENUM_DMLOG_OBJTYPE : int {
     ESc_DMLOG_PS_KEY = kObjIsDoc,
     // VeltaVia's document dialogs
     COBJTYPE_DOC = kObjIsDoc, DMLOG_OBJTYPE_DOC = kObjIsDoc, Doc = kObjIsDoc, DMLOG_OBJTYPE_FOLDER = kObjIsFolder,
+    DMLOG_OBJTYPE_REV = kObjIsBaseLine, // the document log of a revision (frmDm_showDmLogs)
 }
 public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpUnknow = 0,
@@ -47,6 +48,9 @@ public enum CESENUM_DMLOG_OPTYPE : int {
     kDmLogOpOnlineOpen = 10,
     // VeltaVia's document log (frmDm_showDmLogs)
     DMLOG_OPTYPE_CANCELCHECKOUT = kDmLogOpCancelCheckOut, DMLOG_OPTYPE_CHECKIN = kDmLogOpCheckIn, DMLOG_OPTYPE_CHECKOUT = kDmLogOpCheckOut, DMLOG_OPTYPE_DELETE = kDmLogOpDelete, DMLOG_OPTYPE_UPDATE = kDmLogOpUpdate,
+    DMLOG_OPTYPE_INSTOREASBROWSE = kDmLogOpAdd,
+    // the document log's storing as a link, freezing and unfreezing (frmDm_showDmLogs), which this version logs for no document
+    DMLOG_OPTYPE_INSTORELINK = 11, DMLOG_OPTYPE_FREEZE = 12, DMLOG_OPTYPE_UNFREEZE = 13,
 }
 public enum CESEnum_AclType : int {
     CreDir = 1,
@@ -202,6 +206,11 @@ public enum CESEnum_BaseType : int {
     cse_PictureType = esBaseTypePic, cse_CaseType = esBaseTypeLink, FloatBType = esBaseTypeNum, DateBType = esBaseTypeDate, DateTimeBType = esBaseTypeDate,
     // Another version's base types, which this version stores for no field (an integer, a time, a boolean, the choices).
     IntBType = 201, TimeBType = 202, BoolBType = 203, 单选 = 204, 多选 = 205,
+    // The table and standard dialogs' names (frmDgn_Tables, frmDgn_FldStds, frmDgn_TmpAuth): a barcode's and a user's
+    // text; and another version's control, sound, video and domain fields, which this version stores for no field.
+    cCEBarCode = esBaseTypeString, ES_FldUser = esBaseTypeString,
+    Ocx = 206, Sound = 207, Video = 208, BT_RtfDomain = 209,
+    eBhBoolean = BoolBType, // the query rule's fields (frmDgn_RuleQry_Fld)
     // The case book's (XlCaseBook, CveltaVia) other names: booleans (the local tables' Boolean columns), dates, text,
     // numbers, pictures and files; a title is merged like a picture (GH); a time field gets the clock.
     Bln = BoolBType, E_BT_bool = BoolBType, E_BT_date = esBaseTypeDate, E_BT_text = esBaseTypeString, E_BT_digist = TimeBType,
@@ -211,7 +220,7 @@ public enum CESEnum_BaseType : int {
     // The case book's base types that no other name holds: a barcode, a field of no base type that rights colour, a
     // drop-down that always hides its text, a date inserted by formula, a signature id, a variable, a keyword.
     xdbPicture = esBaseTypePic, ESTypePic = esBaseTypePic,
-    Barcode = 206, cstBln_other = 207, dropdown_alwaysHideTxt = 208, eTMInsDT = 209, eSigatureID = 210, eVariant = 211, f_KeyWord = 212,
+    Barcode = 210, cstBln_other = 211, dropdown_alwaysHideTxt = 212, eTMInsDT = 213, eSigatureID = 214, eVariant = 215, f_KeyWord = 216,
 }
 public enum CESEnum_CAXDataType : int {
     CAXDD_DATATYPE_UNKNOWN = 0,
@@ -1320,6 +1329,8 @@ public enum CESEnum_TabStyle : int {
     stROW = byRow,
     // VeltaVia's case book: tables extending by rows or by columns
     rows = byRow, cols = byCol,
+    // the new-case rule's fill (frmDgn_RuleCase_Fill, as VeltaVia's own CESEnum_TabStyle has it), the workflow task's main-form fields (frmDgn_wfTask)
+    esTDhTwo = cross, enuFld_Tab = simple,
 }
 public enum CESEnum_TextAlign : int {
     alignLeft = 1,
@@ -1390,6 +1401,11 @@ public enum CESEnum_TmpReadScope : int {
     servingDeptAndSubDept = 8,
     sameRole = 9,
     ChargerAndMe = Self, // the template properties' default for a new right (frmDgn_TmpProp)
+    // The template rights dialog's list (frmDgn_TmpAuth), in its order: all, the same department or organisation, one's
+    // own; a role's served department or organisation and same role; the sub-departments; by the data (its conditions).
+    ES_WfpAbolish = All, ES_WfpReject = sameDept, ES_WfpRetired = sameOrg, ES_WfpAccel = Self,
+    ES_WfpSubmited = servingDept, ES_WfpInProc = servingOrg, ES_WfpRefused = sameRole,
+    ES_UsrBySub = ownOrgAndSubDept, ES_UsrByExpr = byData,
 }
 public enum CESEnum_TmpWordNamingRule : int {
     /// <summary>
@@ -1416,4 +1432,7 @@ public enum CESEnum_TreeStyle : int {
     cstTreeStyleLevel = multiflds, cstTreeStyleCode = keylens, cstTreeStyleParent = selfprop,
     // the tree picker's names (frmRun_PopTree): the code tree and the parent-key tree, whose keys it may return
     IDNumberSelectOnlyOnRoot = keylens, ValueSetTree_One = selfprop,
+    // the field standard dialog's names (frmDgn_FldStds), in order
+    enumTableTree = multiflds, enumLeafSel = keylens, enumPathSel = selfprop,
+    ESDtl_Tree_Type_List = multiflds, // the pick list's tree shown as a list of its level fields (frmRun_PopList)
 }

@@ -90,6 +90,8 @@ namespace CLDBCommon
         ESqDelContact = esopImMsg,
         ContactToServer = esopImMsg,
         SimpleData = esopNone,
+        /// <summary>A template deleted (frmDgn_TmpOpen tells the other clients).</summary>
+        IMsgDelTmp = 14,
         // VeltaVia's facade: a message sent back, a work item sent, a state change
         EMesBackMsg = esopImMsg, eMesopSend = esopSubmitWi, eStatusChange = esopSchChange,
     }
@@ -393,15 +395,23 @@ namespace CLDBCommon
         Std_ValSet = stdDropdown,
         // ObmeNix's spellings (CESEnum_StdFldType, CESEnum_EsSpecFormFld).
         SystemVar = stdSysvar, dropdown = stdDropdown, tree = stdTree, list = stdList,
+        // The field standard and table dialogs' names (frmDgn_FldStds, frmDgn_Table_1): the barcode page's standard, the
+        // dropdown with its missing-item option, the dynamic (conditioned) standards' grid, the system variable's plain
+        // text that may refresh, the card reader's bound fields, an auto id and a multi-select list.
+        cesWebMapStd = std2dBarcode, cesMultiStd = stdDropdown, StdType_YesNo = stdDropdown, cesDataGridStd = stdDynamic,
+        StdType_OpCond = stdDynamic, EsSelValWithCascade = stdDynamic, EsTextStd = stdSysvar, cesMemoStd = stdSysvar,
+        enumStdDateTimeCollect = stdInfoCollection, CardSeq = stdAutoId, DelMultRows = stdList,
+        /// <summary>The fields an auto id may bind to (frmDgn_FldStds' id-binding list): a list kind, no standard.</summary>
+        enumIDBindFld = 13,
         // The case book's (XlCaseBook, CveltaVia) names: system variables (creator, reviser, check-in number, user-defined),
         // trees, lists, the dynamic member standards, signatures and seals, the form control; and a date standard.
         eCreator = stdSysvar, eReviser = stdSysvar, eCheckinNum = stdSysvar, stdUserDefine = stdSysvar, E_STD_updateTs = stdSysvar,
         E_STD_Tree = stdTree, E_STD_TreeView = stdTree, E_STD_TreeView2 = stdTree, E_STD_member = stdList,
         E_STD_member_AccordBm = stdDynamic, E_STD_filter_AccordBm = stdDynamic,
         E_STD_Signature = stdSignature, Stamp = stdSignature, stdChapter = stdSignature, ES_FormControl = stdFormControl,
-        DateType = 13, E_STD_date = DateType,
+        DateType = 14, E_STD_date = DateType,
         xdbSign = stdSignature, escasepictype_2ddecode = std2dBarcode,
-        xdbExcel = 14, // a picture standard whose pictures are compressed before they are shown
+        xdbExcel = 15, // a picture standard whose pictures are compressed before they are shown
     }
 
     //时间单位
