@@ -229,6 +229,13 @@ Partial Public Class CVbaPub
 End Class
 
 Partial Public Class CveltaVia
+    ''' <summary>The facade's open books and its VBA helper, on the signed-in user's connection (g_newConnState): every job
+    ''' uses them, and nothing else creates them.</summary>
+    Public Sub New()
+        m_oBooks = New XlBooks
+        m_oCVbaPub = New CVbaPub
+    End Sub
+
     ''' <summary>Runs callback with state (the facade runs on the host's thread).</summary>
     Private Sub Invoke(callback As System.Threading.SendOrPostCallback, state As Object, wait As Boolean)
         callback(state)
