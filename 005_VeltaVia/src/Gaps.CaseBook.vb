@@ -119,14 +119,15 @@ Friend Module CaseBookGaps
     Friend Const str1bis As String = "tab[@tabName='"
     Friend Const str2bis As String = "']"
 
-    ' CVbaPub's XML of the fields handed between books (its own writer and reader): elements and attributes.
+    ' CVbaPub's XML of the fields handed between books (its own writer and reader), named as its XPaths read them
+    ' (TABLE[@i], F[@i], rutTabs, k[@n], @v).
     Friend Const e_srcFlds As String = "srcFlds"
-    Friend Const e_Flds As String = "flds"
-    Friend Const e_Fld As String = "fld"
+    Friend Const e_Flds As String = "TABLE"
+    Friend Const e_Fld As String = "F"
     Friend Const e_F As String = "f"
     Friend Const e_K As String = "k"
     Friend Const e_vbaFM As String = "vbaFM"
-    Friend Const e_vbaT As String = "vbaT"
+    Friend Const e_vbaT As String = "rutTabs"
     Friend Const a_I As String = "i"
     Friend Const a_N As String = "n"
     Friend Const a_T As String = "t"

@@ -169,7 +169,7 @@ Imports ESEventProvider
 
     Private Function PushTNode(iD As Integer, name As String, ByRef parentNode As XmlElement) As XmlElement
 
-        Dim tNode As XmlElement = parentNode.SelectSingleNode(";TABLE[@i='" & iD & "']")
+        Dim tNode As XmlElement = parentNode.SelectSingleNode("TABLE[@i='" & iD & "']")
 
         If tNode Is Nothing Then
             tNode = m_oXml.CreateElement(e_Flds)
@@ -183,7 +183,7 @@ Imports ESEventProvider
 
     Private Sub PushFNode(iD As Integer, name As String, ByRef parentNode As XmlElement)
 
-        Dim fNode As XmlElement = parentNode.SelectSingleNode(";F[@i='" & iD & "']")
+        Dim fNode As XmlElement = parentNode.SelectSingleNode("F[@i='" & iD & "']")
 
         If fNode Is Nothing Then
             fNode = m_oXml.CreateElement(e_Fld)
