@@ -1147,11 +1147,12 @@ Imports System.Xml
         oCol.Name = name
 
         ' Only positive widths are scaled for DPI: 100 at 1.25 becomes 125. Width 0 hides the
-        ' column and also makes it fixed and unsortable.
+        ' column and also makes it fixed and unsortable. A width below the column's minimum is
+        ' raised to it, as Windows Forms does (Mono throws instead).
         If width > 0 AndAlso ResourceControl.m_bUseDpi Then
             oCol.Width = CInt(width * ResourceControl.m_fDpi)
         Else
-            oCol.Width = width
+            oCol.Width = Math.Max(width, oCol.MinimumWidth)
         End If
         oCol.Visible = width <> 0
         ' Hidden, checkbox and image columns are never sortable, whatever sortMode says.

@@ -9,11 +9,13 @@ Public Class DocumentDialogTests
         Environment.SetEnvironmentVariable("ESNFS_ROOT", IO.Path.Combine(IO.Path.GetTempPath(), "VeltaVia.Tests.nfs"))
     End Sub
 
-    ''' <summary>Signs a new user in: gModule.g_newConnState, as the client's login sets it.</summary>
+    ''' <summary>Signs a new user in: gModule.g_newConnState, goUser and the rights g_oAclRule, as the client's login sets them.</summary>
     Friend Shared Function SignIn(db As EsDatabase) As CESTypeConnState
         Static n As Integer = 990000 + New Random().Next(9999) * 10
         n += 1
-        gModule.g_newConnState = db.As(New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n})
+        gModule.goUser = New ESUser With {.Id = n, .Login = db.Unique("u"), .Name = "User " & n}
+        gModule.g_oAclRule = New CESType_AclRule()
+        gModule.g_newConnState = db.As(gModule.goUser)
         Return gModule.g_newConnState
     End Function
 

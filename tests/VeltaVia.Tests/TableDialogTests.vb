@@ -78,4 +78,69 @@ Public Class TableDialogTests
         Assert.Equal(item.Id & "," & qty.Id, ids)
         Assert.Equal(table.Name & ".Item," & table.Name & ".Qty", names)
     End Sub
+
+    ''' <summary>A new table from three marked cells (CMControl.DefineFlds' wizard, frmDgn_Table_1): the fields keep the
+    ''' order the up and down buttons give them; the header's box ticks and clears every field, and the data type can be
+    ''' set only while some field is ticked.</summary>
+    <Fact>
+    Public Sub NewTableKeepsTheFieldOrderOfTheGrid()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim existing As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, existing)
+        Dim ddRepo As New ESDataDomainRepo()
+        ddRepo.Connect(st, "", "")
+        Dim text As New ESDataDomain With {.Name = db.Unique("Text"), .BaseType = CESEnum_BaseType.esBaseTypeString, .DataLen = 50}
+        Assert.True(ddRepo.Save(text), ddRepo.ErrDescription)
+        ' The cells the case book hands in, each named by the text in its first column (naming button 1).
+        Dim cells As String = "<Cells SheetId=""1"" FirstCell=""$B$2""><Cell>" &
+            "<C Rng=""$B$2"" 第一列=""Alpha""/><C Rng=""$B$3"" 第一列=""Beta""/><C Rng=""$B$4"" 第一列=""Gamma""/></Cell></Cells>"
+        Dim tableName As String = db.Unique("es_tests_new")
+
+        Dim dlg As New frmDgn_Table_1()
+        Dim find = Function(name As String) dlg.Controls.Find(name, True).Single()
+        Dim setTypeEnabled As New List(Of Boolean)
+        AddHandler dlg.Shown, Sub()
+                                  Dim nextBtn As Button = CType(find("cmdNext"), Button)
+                                  nextBtn.PerformClick()
+                                  find("txtTableName").Text = tableName
+                                  nextBtn.PerformClick()
+                                  Dim grd As Ocx11.MyGrid = CType(find("grd"), Ocx11.MyGrid)
+                                  Dim setType As Button = CType(find("cmdSetDataType"), Button)
+                                  ' The header's box: every field ticked, then cleared, then ticked again.
+                                  For i As Integer = 1 To 3
+                                      ClickHeaderBox(grd)
+                                      setTypeEnabled.Add(setType.Enabled)
+                                  Next
+                                  CType(find("cboDataType"), Ocx11.MyCbo).Text = text.Name
+                                  setType.PerformClick()
+                                  ' Gamma up above Beta, then Alpha down below it: Gamma, Alpha, Beta.
+                                  grd.SelectedRow(2)
+                                  CType(find("btnUp"), Button).PerformClick()
+                                  grd.SelectedRow(0)
+                                  CType(find("btnDown"), Button).PerformClick()
+                                  nextBtn.PerformClick()
+                                  nextBtn.PerformClick()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim rttId As Integer
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmp.RtId, tmp.Name, cells, True, 0, rttId))
+        Assert.Empty(watch.Seen)
+        Assert.Equal({True, False, True}, setTypeEnabled.ToArray())
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim saved As ESRtTable = repo.GetAll(tmp.RtId, True, False, False).Item(tableName)
+        Assert.Equal(rttId, saved.Id)
+        Assert.Equal({"Gamma", "Alpha", "Beta"}, saved.Fields.Cast(Of ESRtField).Select(Function(f) f.Name).ToArray())
+        Assert.Equal({"$B$4", "$B$2", "$B$3"}, saved.Fields.Cast(Of ESRtField).Select(Function(f) f.DataRng).ToArray())
+    End Sub
+
+    ''' <summary>A click on the check box of the grid's check column header, where its last paint put it.</summary>
+    Friend Shared Sub ClickHeaderBox(grd As Ocx11.MyGrid)
+        Dim header As DataGridViewColumnHeaderCell = grd.Columns(0).HeaderCell
+        Dim field = Function(name As String) CType(header.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(header), Drawing.Point)
+        Dim box As Drawing.Point = field("m_oCheckBoxLocation"), cell As Drawing.Point = field("m_oCellLocation")
+        header.GetType().GetMethod("OnMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(header,
+            {New DataGridViewCellMouseEventArgs(0, -1, box.X - cell.X, box.Y - cell.Y, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))})
+    End Sub
 End Class
