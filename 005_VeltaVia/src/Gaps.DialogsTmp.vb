@@ -104,6 +104,9 @@ Partial Class frmDgn_Tables
     Private Const cCEunknowType As Integer = 0
     ''' <summary>The group grid's placeholder row: no field.</summary>
     Private Const GRDGRP_NOTDEFINE As String = ResID_NoOrdFld
+    ''' <summary>The number of the simple style (1) in the ids of the tables' style texts: the prefix and the style's
+    ''' number (simple 1 … cross 4), as the tables' grid reads them.</summary>
+    Private Const STR_TabStyle_Normal As Integer = 1
     ''' <summary>Where an error was raised, as EchoError shows it.</summary>
     Private Const ES_FILE As String = "frmDgn_Tables.vb: "
     Private Const ES_FORM As String = "frmDgn_Tables"

@@ -104,11 +104,11 @@ Partial Friend Class frmDgn_Tables
 
     End Sub
 
-    Private Sub CboGrpNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CboGrpNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboGrpNo.SelectedIndexChanged
         ChangeOn()
     End Sub
 
-    Private Sub CboGrpOrdType_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub CboGrpOrdType_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboGrpOrdType.SelectedIndexChanged
         ' Selections whose ItemData is zero or less do not mark the form as changed. sender is
         ' late-bound here.
         If sender.ItemData > 0 Then
@@ -132,7 +132,7 @@ Partial Friend Class frmDgn_Tables
         ChangeOn()
     End Sub
 
-    Private Sub frmDgn_Tables_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub frmDgn_Tables_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         On Error GoTo ErrHandler
         ' Saved form settings are stored per report id.
         SettingXmlHelper.LoadFormSettingsXml(Me, m_sRtId, 0)

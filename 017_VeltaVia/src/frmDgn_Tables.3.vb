@@ -71,7 +71,7 @@ Partial Friend Class frmDgn_Tables
         key = grdTable.Text(iCurRow, 10)
         Return (key)
     End Function
-    Private Sub frmDgn_Tables_FormClosing(Sender As Object, e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub frmDgn_Tables_FormClosing(Sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
             ' With no tables there is nothing to prompt for, version or store.
             If m_oTabs Is Nothing OrElse m_oTabs.Count = 0 Then Exit Sub

@@ -81,4 +81,39 @@ Public Class TemplateDialogTests
         Assert.True(repo.GetSheets(read), repo.ErrDescription)
         Assert.Equal({False, True}, read.Sheets.Cast(Of cTmpSheet).OrderBy(Function(x) x.Id).Select(Function(x) x.IfProtect).ToArray())
     End Sub
+
+    ''' <summary>The table designer (CMControl.ShowTables' dialog, frmDgn_Tables) on a saved template: its tree holds the
+    ''' template's table with its fields, and the tables' grid the table.</summary>
+    <Fact>
+    Public Sub TableDesignerListsTheTemplatesTablesAndFields()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
+
+        Dim dlg As New frmDgn_Tables()
+        Dim nodes As New List(Of String), rows As New List(Of String)
+        AddHandler dlg.Shown, Sub()
+                                  Dim walk As Action(Of TreeNodeCollection) = Sub(ns)
+                                                                                  For Each n As TreeNode In ns
+                                                                                      nodes.Add(n.Text)
+                                                                                      walk(n.Nodes)
+                                                                                  Next
+                                                                              End Sub
+                                  walk(CType(dlg.Controls.Find("tv", True).Single(), TreeView).Nodes)
+                                  Dim grd As Ocx11.MyGrid = CType(dlg.Controls.Find("grdTable", True).Single(), Ocx11.MyGrid)
+                                  For r As Integer = 0 To grd.RowCount - 1
+                                      rows.Add(String.Join("|", grd.Rows(r).Cells.Cast(Of DataGridViewCell).Select(Function(c) CStr(c.Value))))
+                                  Next
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim deleted As String = "", changed As Boolean
+        dlg.ShowAndReturn(tmp.RtId, deleted, changed)
+        Assert.Empty(watch.Seen)
+        Assert.Contains(table.Name, nodes)
+        Assert.Contains("Item", nodes)
+        Assert.Contains("Qty", nodes)
+        Assert.True(rows.Single().Split("|"c).Contains(table.Name), rows.Single())
+        Assert.False(changed)
+    End Sub
 End Class

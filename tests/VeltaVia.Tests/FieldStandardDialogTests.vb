@@ -1,0 +1,49 @@
+''' <summary>A field's standard dialog (frmDgn_FldStds, opened from the table designer) on a field of a saved template, as
+''' the signed-in designer.</summary>
+<Collection("ES database")>
+Public Class FieldStandardDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>The options follow one another: the barcode's contents are bound to fields only in the numbered use
+    ''' (use type 1), the signature pad and handwriting exclude each other, and ticking a node's descendants is offered
+    ''' only while several nodes may be ticked.</summary>
+    <Fact>
+    Public Sub OptionsFollowTheUseTypeAndEachOther()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        table = tables.Item(table.Name)
+        Dim field As ESRtField = table.Fields.Item(0)
+
+        Dim dlg As New frmDgn_FldStds()
+        Dim check = Function(name As String) CType(dlg.Controls.Find(name, True).Single(), Object)
+        Dim seen As New List(Of Boolean)
+        AddHandler dlg.Shown, Sub()
+                                  Dim bind As Control = CType(check("grd2dBarcodeBind"), Control)
+                                  check("optUseType2").Checked = True
+                                  seen.Add(bind.Enabled)
+                                  check("optUseType1").Checked = True
+                                  seen.Add(bind.Enabled)
+                                  check("chkHW").Checked = True
+                                  check("chkSignPad").Checked = True
+                                  seen.Add(check("chkHW").Checked)
+                                  check("chkTreeMultiSel").Checked = True
+                                  check("chkCheckDescendant").Checked = True
+                                  check("chkTreeMultiSel").Checked = False
+                                  seen.Add(check("chkCheckDescendant").Enabled)
+                                  seen.Add(check("chkCheckDescendant").Checked)
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Assert.Equal(DialogResult.Cancel, dlg.ShowAndReturn(table, tables, field))
+        Assert.Empty(watch.Seen)
+        Assert.Equal({False, True, False, False, False}, seen.ToArray())
+    End Sub
+End Class
