@@ -40,6 +40,30 @@ Public Class CShape
     ''' <summary>The node's font, text colour and fill, as MakeStyleXml writes them.</summary>
     Public Property NodeStyle As String = ""
     Public Property Selected As Boolean
+
+    ''' <summary>The workflow designer's (frmDgn_wf) names: whether it is selected, whether its selection marks show
+    ''' (they show while it is selected), and the hit test.</summary>
+    Public Property IfSelected As Boolean
+        Get
+            Return Selected
+        End Get
+        Set(value As Boolean)
+            Selected = value
+        End Set
+    End Property
+
+    Public Property Visible As Boolean
+        Get
+            Return Selected
+        End Get
+        Set(value As Boolean)
+            Selected = value
+        End Set
+    End Property
+
+    Public Function IsPointExist(ByVal x As Single, ByVal y As Single) As Boolean
+        Return CheckOnArea(x, y)
+    End Function
     Public Property Checked As Boolean
     Public Property Moved As Boolean
     ''' <summary>What a drag does: Center moves the box, Up/Down/Left/Right move that edge.</summary>
@@ -280,14 +304,20 @@ Public Class CShape
 
     ''' <summary>The node's element in the diagram XML that Uo_BaseGraphic.XmlToGraphic reads back.</summary>
     Public Function ShapesToXml() As String
+        Return Graphic(1)
+    End Function
+
+    ''' <summary>The node's shape element, position and size at the zoom given: the workflow designer (frmDgn_wf) saves
+    ''' it at its zoom factor into the workflow's graphic, and Uo_BaseGraphic.XmlToGraphic divides it out.</summary>
+    Public Function Graphic(zoom As Single) As String
         Dim doc As New XmlDocument()
         Dim e As XmlElement = doc.CreateElement("shape")
         Dim inv As CultureInfo = CultureInfo.InvariantCulture
         e.SetAttribute("key", Key)
-        e.SetAttribute("x", m_left.ToString(inv))
-        e.SetAttribute("y", m_top.ToString(inv))
-        e.SetAttribute("w", m_width.ToString(inv))
-        e.SetAttribute("h", m_height.ToString(inv))
+        e.SetAttribute("x", (m_left * zoom).ToString(inv))
+        e.SetAttribute("y", (m_top * zoom).ToString(inv))
+        e.SetAttribute("w", (m_width * zoom).ToString(inv))
+        e.SetAttribute("h", (m_height * zoom).ToString(inv))
         e.SetAttribute("text", Text)
         e.SetAttribute("style", CStr(Style))
         e.SetAttribute("selected", CStr(Selected))
@@ -297,25 +327,6 @@ Public Class CShape
         e.SetAttribute("font", CStr(StyleValue("font", 1)))
         e.SetAttribute("color", CStr(StyleValue("color")))
         e.SetAttribute("bgcolor", CStr(StyleValue("bgcolor")))
-        Return e.OuterXml
-    End Function
-
-    ''' <summary>The node's Shape element as the workflow designer saves it (frmDgn_wf) and Uo_BaseGraphic.XmlToGraphic
-    ''' reads it back: position and size at the zoom given, which the reader divides out.</summary>
-    Public Function Graphic(zoom As Single) As String
-        Dim e As XmlElement = New XmlDocument().CreateElement("Shape")
-        Dim inv As CultureInfo = CultureInfo.InvariantCulture
-        e.SetAttribute("Key", Key)
-        e.SetAttribute("x", (m_left * zoom).ToString(inv))
-        e.SetAttribute("y", (m_top * zoom).ToString(inv))
-        e.SetAttribute("width", (m_width * zoom).ToString(inv))
-        e.SetAttribute("height", (m_height * zoom).ToString(inv))
-        e.SetAttribute("Text", Text)
-        e.SetAttribute("Style", CStr(Style))
-        e.SetAttribute("Selected", CStr(Selected))
-        e.SetAttribute("ImgPath", ImgPath)
-        e.SetAttribute("TextAlign", CStr(CInt(TextAlign)))
-        e.SetAttribute("sLines", Lines)
         Return e.OuterXml
     End Function
 

@@ -584,6 +584,8 @@ ErrHandler:
          oNode.SetAttribute("_Id", .RuleId)
          oNode.SetAttribute("_Desc", .RuleDesc)
          oNode.SetAttribute("_Type", .RuleType)
+         ' GetRuleTypeList's groups and counts select on Type.
+         oNode.SetAttribute("Type", .RuleType)
          oNode.SetAttribute(LoadResString(3209, "Name"), .WftNames)
          oNode.SetAttribute("_AppOrder", .AppOrder)
       End With

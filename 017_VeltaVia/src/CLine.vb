@@ -1008,9 +1008,10 @@ L1:
 
     ''' <summary>
     ''' The line's element in the diagram XML that Uo_BaseGraphic.XmlToGraphic reads back: the handles as
-    ''' "x,y,x,y,x,y", numbers in the invariant culture, the colour as its ARGB integer.
+    ''' "x,y,x,y,x,y" at the zoom given (the workflow designer saves at its zoom factor), numbers in the invariant
+    ''' culture, the colour as its ARGB integer.
     ''' </summary>
-    Public Function ToXml() As String
+    Public Function ToXml(Optional ByVal zoom As Single = 1) As String
         Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         Dim e As Xml.XmlElement = New Xml.XmlDocument().CreateElement("line")
         e.SetAttribute("key", m_sKey)
@@ -1024,7 +1025,7 @@ L1:
         e.SetAttribute("desc", m_sDesc)
         e.SetAttribute("selected", CStr(m_bSelected))
         e.SetAttribute("lineCap", CStr(LineCap))
-        e.SetAttribute("movePoint", String.Join(",", m_arrMoveP.Select(Function(p) p.X.ToString(inv) & "," & p.Y.ToString(inv))))
+        e.SetAttribute("movePoint", String.Join(",", m_arrMoveP.Select(Function(p) (p.X * zoom).ToString(inv) & "," & (p.Y * zoom).ToString(inv))))
         Return e.OuterXml
     End Function
 
@@ -1083,6 +1084,30 @@ L1:
             m_bSelected = Value
         End Set
     End Property
+
+    ''' <summary>The workflow designer's (frmDgn_wf) names: whether it is selected, whether its selection marks show
+    ''' (they show while it is selected), and the hit test.</summary>
+    Public Property IfSelected As Boolean
+        Get
+            Return Selected
+        End Get
+        Set(value As Boolean)
+            Selected = value
+        End Set
+    End Property
+
+    Public Property Visible As Boolean
+        Get
+            Return Selected
+        End Get
+        Set(value As Boolean)
+            Selected = value
+        End Set
+    End Property
+
+    Public Function IsPointExist(ByVal x As Single, ByVal y As Single) As Boolean
+        Return CheckOnArea(x, y)
+    End Function
 
     Public WriteOnly Property Shaping() As Boolean
         Set(ByVal Value As Boolean)

@@ -715,16 +715,16 @@ errHand:
         GetScreen(width, height)
 
         '工作流所有信息
-        oNode = m_oXml.CreateElement("workflow")
+        oNode = m_oXml.CreateElement("graphic")
         With oNode
-            .SetAttribute("W", CStr(width))
-            .SetAttribute("H", CStr(height))
-            .SetAttribute("scaleFactor", CStr(cstZoomFactor))
+            .SetAttribute("w", CStr(width))
+            .SetAttribute("h", CStr(height))
+            .SetAttribute("zf", CStr(cstZoomFactor))
             .SetAttribute("selected", CStr(fisSel))
         End With
 
         '节点所有信息
-        oChild = m_oXml.CreateElement("nodes")
+        oChild = m_oXml.CreateElement("shapes")
         oNode.AppendChild(oChild)
         n = m_oS.Count
         If n > 0 Then
@@ -742,13 +742,13 @@ errHand:
             Next i
         End If
         '路径所有信息
-        oChild = m_oXml.CreateElement("routes")
+        oChild = m_oXml.CreateElement("lines")
         oNode.AppendChild(oChild)
         n = m_oL.Count
         If n > 0 Then
             For i = 1 To n
                 oL = m_oL.Item(i)
-                sGraphic = oL.Xml(cstZoomFactor)
+                sGraphic = oL.ToXml(cstZoomFactor)
                 m_oXml.LoadXml(sGraphic)
                 oData = m_oXml.DocumentElement
                 oChild.AppendChild(oData)
@@ -1743,16 +1743,16 @@ errHand:
         GetScreen(width, height)
 
         '工作流所有信息
-        oNode = m_oXml.CreateElement("workflow")
+        oNode = m_oXml.CreateElement("graphic")
         With oNode
-            .SetAttribute("W", CStr(width))
-            .SetAttribute("H", CStr(height))
-            .SetAttribute("scaleFactor", CStr(cstZoomFactor))
+            .SetAttribute("w", CStr(width))
+            .SetAttribute("h", CStr(height))
+            .SetAttribute("zf", CStr(cstZoomFactor))
             .SetAttribute("selected", CStr(fisSel))
         End With
 
         '节点所有信息
-        oChild = m_oXml.CreateElement("nodes")
+        oChild = m_oXml.CreateElement("shapes")
         oNode.AppendChild(oChild)
         n = m_oS.Count
         If n > 0 Then
@@ -1766,13 +1766,13 @@ errHand:
             Next i
         End If
         '路径所有信息
-        oChild = m_oXml.CreateElement("routes")
+        oChild = m_oXml.CreateElement("lines")
         oNode.AppendChild(oChild)
         n = m_oL.Count
         If n > 0 Then
             For i = 1 To n
                 oL = m_oL.Item(i)
-                sGraphic = oL.Xml(cstZoomFactor)
+                sGraphic = oL.ToXml(cstZoomFactor)
                 m_oXml.LoadXml(sGraphic)
                 oData = m_oXml.DocumentElement
                 oChild.AppendChild(oData)

@@ -25,9 +25,9 @@ public class cRuleBaseRepo : BOSet
         // Rules are kept in ES_Rules, with RtId and AppOrder given as the ordering columns.
         SetMainTable("ES_Rules", "", "", "", "RtId,AppOrder", "");
 
-        AddFldInMain("RuleId", CLDBCommon.ESDataTypes.Num, GetDisplayName(Enum_DispName.ES_HomeInfo_Id),
+        AddFldInMain("RuleId", CLDBCommon.ESDataTypes.esString, GetDisplayName(Enum_DispName.ES_HomeInfo_Id),
             "", 20, true);
-        AddFldInMain("RtId", CLDBCommon.ESDataTypes.Num, GetDisplayName(Enum_DispName.ES_HomeInfo_Id),
+        AddFldInMain("RtId", CLDBCommon.ESDataTypes.esString, GetDisplayName(Enum_DispName.ES_HomeInfo_Id),
             "", 20);
         AddFldInMain("RuleName", CLDBCommon.ESDataTypes.Str, GetDisplayName(Enum_DispName.ES_Rules_RuleName),
             "", 100);

@@ -129,7 +129,14 @@ public class cWorkflowRepo : BOSet1
     {
         cESParams where = new cESParams();
         where.SetText(0, "RtId", rtId);
-        return ReadWorkflow(where, false);
+        cWorkflow wf = ReadWorkflow(where, false);
+        // A template with no workflow yet gets an empty one (PId 0), which the designer (frmDgn_wf) starts from.
+        if (wf == null && m_oDba.errNumber == 0)
+        {
+            ClearErr();
+            wf = new cWorkflow();
+        }
+        return wf;
     }
 
     /// <summary>

@@ -1147,10 +1147,10 @@ Imports System.Xml
         oCol.Name = name
 
         ' Only positive widths are scaled for DPI: 100 at 1.25 becomes 125. Width 0 hides the
-        ' column and also makes it fixed and unsortable.
+        ' column (its width stays above the grid's minimum, which a 0 would break) and also makes it fixed and unsortable.
         If width > 0 AndAlso ResourceControl.m_bUseDpi Then
             oCol.Width = CInt(width * ResourceControl.m_fDpi)
-        Else
+        ElseIf width > 0 Then
             oCol.Width = width
         End If
         oCol.Visible = width <> 0

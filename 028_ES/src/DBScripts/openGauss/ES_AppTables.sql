@@ -1981,8 +1981,8 @@ create table if not exists ES_RuleRel_Rtts (
 )
 ;
 create table if not exists ES_Rules (
-    RuleId int,
-    RtId int,
+    RuleId varchar(20),
+    RtId varchar(20),
     RuleName varchar(100),
     RuleDesc varchar,
     RuleType int,

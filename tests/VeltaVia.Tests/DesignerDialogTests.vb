@@ -1,0 +1,89 @@
+''' <summary>The template's rules dialog and workflow designer (CMControl's menus) on a template of the core
+''' (EsDatabase.NewTemplate), as the signed-in designer.</summary>
+<Collection("ES database")>
+Public Class DesignerDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>Shows dlg; once it is up, act reads and drives it, and it closes. Any other window that opens meanwhile (a
+    ''' message, an error) is closed, its texts kept in seen.</summary>
+    Private Shared Sub Drive(dlg As Form, show As Action, act As Action, seen As List(Of String))
+        Dim t As New Timer() With {.Interval = 300}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot dlg).ToList()
+                                   seen.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                                   f.Close()
+                               Next
+                           End Sub
+        AddHandler dlg.Shown, Sub()
+                                  Try
+                                      act()
+                                  Finally
+                                      dlg.Close()
+                                  End Try
+                              End Sub
+        t.Start()
+        Try
+            show()
+        Finally
+            t.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>The rules dialog lists the template's saved rules (by id: the grid's named columns wait on the string
+    ''' table), each counted under its type's node.</summary>
+    <Fact>
+    Public Sub RulesDialogListsTheSavedRules()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome()
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim rule As New cRuleInsDT With {.RtId = tmp.RtId, .RuleName = "Stamp", .Op = "1", .RuleType = ESBasic.RuleConfigExp.Enum_RuleType.eRuleUser}
+        Dim repo As New cRuleInsDTRepo()
+        repo.Connect(st, "", "")
+        Assert.True(repo.Add(rule), repo.ErrDescription)
+
+        Dim dlg As New frmDgn_Rules()
+        Dim ids As New List(Of String), userNode As String = "", seen As New List(Of String)
+        Drive(dlg, Sub() dlg.ShowAndReturn(tmp.RtId, tmp.RtName, ""),
+              Sub()
+                  Dim grd As Ocx11.MyGrid = CType(dlg.Controls.Find("grd", True).Single(), Ocx11.MyGrid)
+                  For i As Integer = 0 To grd.RowCount - 1
+                      ids.Add(grd.Text(i, 5))
+                  Next
+                  userNode = CType(dlg.Controls.Find("tv", True).Single(), Ocx11.MyTree).GetNode("N" & CInt(ESBasic.RuleConfigExp.Enum_RuleType.eRuleUser)).Text
+              End Sub, seen)
+        Assert.True(seen.Count = 0, String.Join(" ## ", seen))
+        Assert.Equal({rule.RuleId}, ids)
+        Assert.EndsWith("(1)", userNode)
+    End Sub
+
+    ''' <summary>The workflow designer saves its diagram into the template's workflow, and draws it again from there.</summary>
+    <Fact>
+    Public Sub WorkflowDesignerSavesItsDiagram()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome()
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim drawn As New List(Of String), seen As New List(Of String)
+        For Each reopen As Boolean In {False, True}
+            Dim dlg As New frmDgn_wf()
+            Drive(dlg, Sub() dlg.ShowAndReturn(tmp.RtId, tmp.RtName),
+                  Sub()
+                      Dim pic As Uo_BaseGraphic = dlg.Controls.Find("picGraphic", True).OfType(Of Uo_BaseGraphic)().Single()
+                      If reopen Then
+                          drawn.AddRange(pic.Shapes.Cast(Of CShape).Select(Function(s) s.Text))
+                      Else
+                          pic.AddShape(40, 30, 1, "Review", "")
+                          CType(dlg.Controls.Find("ToolStrip1", True).Single(), ToolStrip).Items("btnSave").PerformClick()
+                      End If
+                  End Sub, seen)
+        Next
+        ' Only the designer's own messages: saved, and (closing unchanged) whether to save.
+        Assert.True(seen.Count = 2, String.Join(" ## ", seen))
+        Assert.Equal({"Review"}, drawn)
+    End Sub
+End Class
