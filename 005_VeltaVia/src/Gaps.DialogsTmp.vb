@@ -114,6 +114,9 @@ Partial Class frmDgn_Tables
 End Class
 
 Partial Class frmDgn_FldStds
+    ''' <summary>The ids of the standard kinds' names (GetStdType): this base and the kind's number; the texts are not in
+    ''' the string table.</summary>
+    Private Const gc_iStartStdScene As Integer = 0
     ''' <summary>True while the field's auto-id standard has given no number yet (no counter row): only then is the page
     ''' that initialises its numbering (P3) offered.</summary>
     Private Function AutoIdNotUsed() As Boolean

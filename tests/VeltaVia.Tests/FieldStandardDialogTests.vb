@@ -46,4 +46,44 @@ Public Class FieldStandardDialogTests
         Assert.Empty(watch.Seen)
         Assert.Equal({False, True, False, False, False}, seen.ToArray())
     End Sub
+
+    ''' <summary>A standard picked for the field (the select button's picker, frmDgn_SelectStd, lists the dictionary's
+    ''' standards from ES_v_FillStd) is saved on the field with OK.</summary>
+    <Fact>
+    Public Sub PickedStandardIsSavedOnTheField()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim stdId As Integer = 880000 + New Random().Next(99999)
+        Dim stdName As String = db.Unique("Colours")
+        EsDatabase.Exec(db.Dba(), "insert into ES_FillStd (StdId, StdName, StdType, BuiltIn, OtherCanUpd) values (" & stdId & ", '" & stdName & "', " & CInt(CESEnum_StdType.stdDropdown) & ", 0, 1)")
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        table = tables.Item(table.Name)
+        Dim field As ESRtField = table.Fields.Item(0)
+
+        Dim dlg As New frmDgn_FldStds()
+        Dim picker As New Timer With {.Interval = 200}
+        AddHandler picker.Tick, Sub()
+                                    Dim pick As Form = Application.OpenForms.OfType(Of frmDgn_SelectStd)().FirstOrDefault()
+                                    If pick Is Nothing Then Return
+                                    picker.Stop()
+                                    Dim lst As ListBox = CType(pick.Controls.Find("lstStds", True).Single(), ListBox)
+                                    lst.SelectedIndex = lst.Items.IndexOf(stdName)
+                                    CType(pick.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                                End Sub
+        AddHandler dlg.Shown, Sub()
+                                  picker.Start()
+                                  CType(dlg.Controls.Find("cmdSelStd", True).Single(), Button).PerformClick()
+                                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(table, tables, field))
+        Assert.Empty(watch.Seen)
+        Dim saved As ESRtField = repo.GetAll(tmp.RtId, True, False, False).Item(table.Name).Fields.Item(0)
+        Assert.Equal(stdId, saved.FldStdList.Item(0).StdId)
+        Assert.Equal(CESEnum_StdType.stdDropdown, saved.StdType)
+    End Sub
 End Class

@@ -3616,9 +3616,11 @@ select a.*, cast(null as varchar) as BindRtfName
 from ES_Rtf_PropBind a
 ;
 -- ES_v_RtfStd: the code names no source for LinkRtName, StdName, StdType, DtName, RtId, RttId, RtfNo; NULL here.
+-- ES_v_RtfStd: a field's standard with the standard's name, kind and table (ES_FillStd).
 create or replace view ES_v_RtfStd as
-select a.*, cast(null as varchar) as LinkRtName, cast(null as varchar) as StdName, cast(null as int) as StdType, cast(null as varchar) as DtName, cast(null as varchar) as RtId, cast(null as int) as RttId, cast(null as int) as RtfNo
+select a.*, cast(null as varchar) as LinkRtName, s.StdName, s.StdType, s.DtName, cast(null as varchar) as RtId, cast(null as int) as RttId, cast(null as int) as RtfNo
 from ES_RTF_STD a
+left join ES_FillStd s on s.StdId = a.StdId
 ;
 create or replace view ES_v_RtfLink as
 select a.*, j1.RtName
@@ -3719,6 +3721,13 @@ create or replace view ES_v_StdFld as
 select a.*, f.FldName, f.BaseType, f.RealName, f.DtId, cast(null as int) as SpecialBaseType, cast(null as varchar) as TreeName
 from ES_StdFld a
 left join ES_DataField f on f.fldid = a.fldid
+;
+-- ES_v_FillStd: a standard (ES_FillStd, as the standard picker and its class tree list them) with its class's name and
+-- order (ES_StdClass). The code names no source for Level; NULL here.
+create or replace view ES_v_FillStd as
+select a.*, c.ClassName, cast(null as bigint) as Level, c.OrdNum, c.OrdPath
+from ES_FillStd a
+left join ES_StdClass c on c.ClassId = a.ClassId
 ;
 -- ES_v_Qry: a query with its name, data set and statements (ES_FillStd, as ESQryRepo saves them) and its table's name.
 -- The code names no source for MbEnable; NULL here.
