@@ -87,3 +87,52 @@ Public Class DesignerDialogTests
         Assert.Equal({"Review"}, drawn)
     End Sub
 End Class
+
+''' <summary>Each dialog that CMControl's menus open comes up under Xvfb and closes: its designer's controls and images,
+''' and its Load on the signed-in designer's state.</summary>
+<Collection("ES database")>
+Public Class MenuDialogTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    <Fact>
+    Public Sub MenuDialogsOpen()
+        DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome()
+        Dim failed As New List(Of String)
+        Dim current As Form = Nothing
+        ' A message a dialog's Load shows without the menu's arguments (no template given …) is closed.
+        Dim closer As New Timer() With {.Interval = 300}
+        AddHandler closer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot current).ToList()
+                                        f.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        For Each t As Type In {GetType(frmAdm_Std2dBarcode), GetType(frmAdm_StdAutoId), GetType(frmAdm_StdClass), GetType(frmAdm_StdDropDown_SelTable),
+                               GetType(frmAdm_StdDropdown), GetType(frmAdm_StdList), GetType(frmAdm_StdTree), GetType(frmDat_SaveFilter), GetType(frmDgn_Exp),
+                               GetType(frmDgn_Rules), GetType(frmDgn_SelectStd), GetType(frmDgn_SelectStdClass), GetType(frmDgn_ShowInitAutoId),
+                               GetType(frmDgn_Table_1), GetType(frmDgn_Tables), GetType(frmDgn_TmpClass), GetType(frmDgn_TmpNew), GetType(frmDgn_TmpOpen),
+                               GetType(frmDgn_TmpProp), GetType(frmDgn_TmpSave), GetType(frmDgn_TmpSaveAs), GetType(frmDgn_TmpSelect), GetType(frmDgn_View),
+                               GetType(frmDgn_selectTmpClass), GetType(frmDm_RelationDoc), GetType(frmRun_CaseSave), GetType(frmRun_Date),
+                               GetType(frmRun_PopList), GetType(frmRun_PopSign), GetType(frmRun_PopTree), GetType(frmRun_RuleInput), GetType(frmRun_RuleSel),
+                               GetType(frm_WaitingMessage)}
+            Try
+                current = CType(Activator.CreateInstance(t, True), Form)
+                current.Show()
+                Application.DoEvents()
+                current.Close()
+                current.Dispose()
+            Catch ex As Exception
+                Dim e As Exception = If(TypeOf ex Is Reflection.TargetInvocationException, ex.InnerException, ex)
+                failed.Add(t.Name & ": " & e.Message)
+            End Try
+            current = Nothing
+        Next
+        closer.Stop()
+        Assert.True(failed.Count = 0, String.Join(vbLf, failed))
+    End Sub
+End Class
