@@ -1,7 +1,7 @@
 ''' <summary>The template, table and dictionary dialogs that CMControl's menus open, each through the CMControl call the
 ''' menu makes, on a saved template, as the signed-in designer.</summary>
 <Collection("ES database")>
-Public Class MenuDialogTests
+Public Class TemplateMenuDialogTests
     Private ReadOnly db As EsDatabase
 
     Public Sub New(db As EsDatabase)
@@ -11,7 +11,7 @@ Public Class MenuDialogTests
     ''' <summary>Each dialog opens (its designer and its Load run), and a timer closes it again as a user would; the
     ''' forms it saw are noted, an error box with its text.</summary>
     <Fact>
-    Public Sub MenuDialogsOpen()
+    Public Sub MenuDialogsOpenOnASavedTemplate()
         Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(st, table)
