@@ -42,7 +42,7 @@ Public Class CShape
     Public Property Selected As Boolean
 
     ''' <summary>The workflow designer's (frmDgn_wf) names: whether it is selected, whether its selection marks show
-    ''' (they show while it is selected), and the hit test.</summary>
+    ''' (it sets both together; the marks are drawn by Selected), and the hit test.</summary>
     Public Property IfSelected As Boolean
         Get
             Return Selected
@@ -53,13 +53,6 @@ Public Class CShape
     End Property
 
     Public Property Visible As Boolean
-        Get
-            Return Selected
-        End Get
-        Set(value As Boolean)
-            Selected = value
-        End Set
-    End Property
 
     Public Function IsPointExist(ByVal x As Single, ByVal y As Single) As Boolean
         Return CheckOnArea(x, y)
