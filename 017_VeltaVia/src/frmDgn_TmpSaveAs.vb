@@ -635,15 +635,15 @@ ErrHandle:
 
         '检查唯一性
         Dim sJugeErrText As String = ""
-        If Not Me.m_oRtRepo.IsUnique(Me.m_oTmp, Trim(Me.txtRepName.Text), Trim(Me.txtRepNo.Text), "") Then
+        If Not Me.m_oRtRepo.IsUnique(Me.m_oTmp, Trim(Me.txtRepName.Text), Trim(Me.txtRepNo.Text), sJugeErrText) Then
             ErrorControl.EchoMsg(sJugeErrText, True)
         End If
 
-        Call oRtNode.SetAttribute("RtName", PubFunc.ClearSpecChar(txtRepName.Text))
-        Call oRtNode.SetAttribute("RtNo", PubFunc.ClearSpecChar(txtRepNo.Text))
+        Call oRtNode.SetAttribute("rtName", PubFunc.ClearSpecChar(txtRepName.Text))
+        Call oRtNode.SetAttribute("rtNo", PubFunc.ClearSpecChar(txtRepNo.Text))
 
-        Call oRtNode.SetAttribute("ClassId", CStr(m_iClassIdSelected))
-        Call oRtNode.SetAttribute("ClassNamePath", m_sClassNameSelected)
+        Call oRtNode.SetAttribute("classId", CStr(m_iClassIdSelected))
+        Call oRtNode.SetAttribute("ClassFullName", m_sClassNameSelected)
         '先保存xml, 取表单
         If Not m_oRtRepo.FromSXml(oRtNode.OuterXml, g_newConnState.loginInfo.workDir, m_oTmp) Then
             Err.Raise(m_oRtRepo.ErrNumber, , m_oRtRepo.ErrDescription)
@@ -1260,8 +1260,8 @@ ErrHandle:
             '添加表节点到oTabsNode
             oTabs.LoadXml(sO_DFName)
             oTabNode = oTabs.DocumentElement
-            oTabNode.SetAttribute("NEWNAME", strNName)
-            oTabNode.SetAttribute("OLDNAME", strOName)
+            oTabNode.SetAttribute("Name", strNName)
+            oTabNode.SetAttribute("OldName", strOName)
             ' Option Compare Text makes this comparison case-insensitive. A rename that only
             ' changes letter case counts as unchanged and is left out of m_sReplaceTabs.
             If strOName <> strNName Then
@@ -1439,9 +1439,9 @@ ErrHandle:
                 Next nTmp
 
 
-                ' Field properties are written to the new table found by its NEWNAME, which is why
-                ' NEWNAME was stamped on every table node.
-                l_Dt = m_oTabs.Item(oTabNode.GetAttribute("NEWNAME"))
+                ' Field properties are written to the new table found by its new Name, which is why
+                ' the new name was stamped on every table node (the core's FromXml reads Name and OldName).
+                l_Dt = m_oTabs.Item(oTabNode.GetAttribute("Name"))
                 If Not m_oRttRepo.FldPropFromSXml(oTabNode.OuterXml, "", l_Dt) Then
                     Err.Raise(m_oRttRepo.ErrNumber, , m_oRttRepo.ErrDescription)
                 End If

@@ -116,4 +116,54 @@ Public Class TemplateDialogTests
         Assert.True(rows.Single().Split("|"c).Contains(table.Name), rows.Single())
         Assert.False(changed)
     End Sub
+
+    ''' <summary>Saving a template as another (CMControl.TmpSaveAs' wizard, frmDgn_TmpSaveAs): the new template has the
+    ''' old one's table under the new name the wizard gives it, with its fields.</summary>
+    <Fact>
+    Public Sub SavingAsCopiesTheTablesUnderNewNames()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
+        Dim newName As String = db.Unique("Copy"), newTable As String = db.Unique("es_tests_copy")
+        ' The template's workbook, as the designer's save stores it.
+        Dim book As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("book") & ".xlsx")
+        IO.File.WriteAllBytes(book, {80, 75, 5, 6, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0})
+        Dim tmpRepo As New cTmpRepo()
+        tmpRepo.Connect(st, "", "")
+        Assert.True(tmpRepo.SaveFile(tmp.RtId, book, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+
+        Dim dlg As New frmDgn_TmpSaveAs()
+        Dim boxes As Integer
+        Dim find = Function(name As String) dlg.Controls.Find(name, True).Single()
+        AddHandler dlg.Shown, Sub()
+                                  find("txtRepNo").Text = newName
+                                  find("txtRepName").Text = newName
+                                  CType(find("chkTable"), CheckBox).Checked = True
+                                  CType(find("cmdNext"), Button).PerformClick()
+                                  CType(find("gridTab"), Ocx11.MyGrid).Text(0, 2) = newTable
+                                  ' The wizard's closing message, answered as the user does.
+                                  Dim ok As New Timer With {.Interval = 200}
+                                  AddHandler ok.Tick, Sub()
+                                                          For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                                              boxes += 1
+                                                              box.Close()
+                                                          Next
+                                                      End Sub
+                                  ok.Start()
+                                  CType(find("cmdOK"), Button).PerformClick()
+                                  ok.Stop()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim newId As String = ""
+        dlg.ShowAndReturn(tmp.RtId, newId)
+        Assert.Empty(watch.Seen)
+        Assert.Equal(1, boxes)
+        Assert.NotEqual("", newId)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim copied As ESRtTables = repo.GetAll(newId, True, False, False)
+        Assert.Equal({newTable}, copied.Cast(Of ESRtTable).Select(Function(t) t.Name).ToArray())
+        Assert.Equal({"Item", "Qty"}, copied.Item(newTable).Fields.Cast(Of ESRtField).Select(Function(f) f.Name).ToArray())
+    End Sub
 End Class
