@@ -778,8 +778,8 @@ ErrHandle:
             oProcessNode = odoc.CreateElement("Process")
         End If
         With oProcessNode
-            .SetAttribute("PrcName", Me.txtProcName.Text)
-            .SetAttribute("PrcDesc", Me.txtProcDesc.Text)
+            .SetAttribute("pName", Me.txtProcName.Text)
+            .SetAttribute("pDesc", Me.txtProcDesc.Text)
         End With
         '将流程中的表达式中表名换成新的表名
         ReplaceProcess(oProcessNode)

@@ -118,7 +118,7 @@ Public Class TemplateDialogTests
     End Sub
 
     ''' <summary>Saving a template as another (CMControl.TmpSaveAs' wizard, frmDgn_TmpSaveAs): the new template has the
-    ''' old one's table under the new name the wizard gives it, with its fields.</summary>
+    ''' old one's table under the new name the wizard gives it, with its fields, and a copy of its workflow.</summary>
     <Fact>
     Public Sub SavingAsCopiesTheTablesUnderNewNames()
         Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
@@ -131,6 +131,11 @@ Public Class TemplateDialogTests
         Dim tmpRepo As New cTmpRepo()
         tmpRepo.Connect(st, "", "")
         Assert.True(tmpRepo.SaveFile(tmp.RtId, book, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+        ' Its workflow, as the designer saves it.
+        Dim wfRepo As New cWorkflowRepo()
+        wfRepo.Connect(st, "", "")
+        Dim wf As New cWorkflow With {.RtId = tmp.RtId, .PName = "Approval", .PDesc = "two steps", .Enable = True}
+        Assert.True(wfRepo.Save(wf), wfRepo.ErrDescription)
 
         Dim dlg As New frmDgn_TmpSaveAs()
         Dim boxes As Integer
@@ -141,6 +146,7 @@ Public Class TemplateDialogTests
                                   CType(find("chkTable"), CheckBox).Checked = True
                                   CType(find("cmdNext"), Button).PerformClick()
                                   CType(find("gridTab"), Ocx11.MyGrid).Text(0, 2) = newTable
+                                  CType(find("cmdNext"), Button).PerformClick()
                                   ' The wizard's closing message, answered as the user does.
                                   Dim ok As New Timer With {.Interval = 200}
                                   AddHandler ok.Tick, Sub()
@@ -165,5 +171,11 @@ Public Class TemplateDialogTests
         Dim copied As ESRtTables = repo.GetAll(newId, True, False, False)
         Assert.Equal({newTable}, copied.Cast(Of ESRtTable).Select(Function(t) t.Name).ToArray())
         Assert.Equal({"Item", "Qty"}, copied.Item(newTable).Fields.Cast(Of ESRtField).Select(Function(f) f.Name).ToArray())
+        ' The workflow comes along under the template's new name (the wizard's process name).
+        Dim copiedWf As cWorkflow = wfRepo.GetOne(newId)
+        Assert.NotEqual(0, copiedWf.PId)
+        Assert.NotEqual(wf.PId, copiedWf.PId)
+        Assert.Equal(newName, copiedWf.PName)
+        Assert.Equal("two steps", copiedWf.PDesc)
     End Sub
 End Class
