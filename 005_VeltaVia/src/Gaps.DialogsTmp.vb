@@ -52,12 +52,13 @@ Friend NotInheritable Class cESMb
     Friend Const CESMbFld_FldName As String = "FldName"
 End Class
 
-''' <summary>The table designer's toolbar buttons that the fields' multi-select enables (frmDgn_Tables), by their names.</summary>
+''' <summary>The table designer's toolbar buttons that the fields' multi-select enables (frmDgn_Tables), by their names;
+''' the checked fields are cut out by the delete button (DeleteItem deletes the checked ones in multi-select).</summary>
 Friend NotInheritable Class CESEnum_TbrID
     Friend Const tbr_rfUp As String = "up"
     Friend Const tbr_rfDown As String = "down"
     Friend Const tbr_rfDelete As String = "delete"
-    Friend Const tbr_rfCut As String = "cut"
+    Friend Const tbr_rfCut As String = "delete"
 End Class
 
 ''' <summary>A cross table's field that is neither a row head nor a column head (the core's HeadMark 0).</summary>
@@ -107,6 +108,21 @@ Partial Class frmDgn_Tables
     ''' <summary>The number of the simple style (1) in the ids of the tables' style texts: the prefix and the style's
     ''' number (simple 1 … cross 4), as the tables' grid reads them.</summary>
     Private Const STR_TabStyle_Normal As Integer = 1
+    ''' <summary>The node kinds' toolbar keys (m_arrToolbar, CheckTbr*) that this designer's toolbar has under its own
+    ''' button names: creating and dropping the table, saving, moving and deleting.</summary>
+    Private Const TB_CREATERSTER As String = "create", TB_RECREATERSTER As String = "unCreate", TB_DELSTRUCTURE As String = "unCreate"
+    Private Const TB_SAVE_STRC As String = "save", CMD_UP As String = "up", CMD_DOWN As String = "down"
+    Private Const TB_DELTABLE As String = "delete", TB_DELFIELD As String = "delete", CMD_DELFLD As String = "delete"
+    Private Const CMD_DELALLFLDS As String = "delete", TB_DELALLFIELDS As String = "delete"
+
+    ''' <summary>The toolbar keys that the specs enable and this designer has no button for (adding tables and fields,
+    ''' the grouping and ordering commands) get hidden items, so that AdjustToolBar finds each key it names.</summary>
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        For Each key As String In {CMD_ADD_TBL, TB_LOADTABLE, TB_ADDFIELD, CMD_ADDFRMFLD, CMD_RECALL, CMD_DEFINE, CMD_SELECTFLD, CMD_ADDFLD, CMD_DELGSTARTFLD}
+            tb.Items.Add(New ToolStripButton With {.Name = key, .Visible = False})
+        Next
+        MyBase.OnLoad(e)
+    End Sub
     ''' <summary>Where an error was raised, as EchoError shows it.</summary>
     Private Const ES_FILE As String = "frmDgn_Tables.vb: "
     Private Const ES_FORM As String = "frmDgn_Tables"
