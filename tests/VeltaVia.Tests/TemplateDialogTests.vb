@@ -81,4 +81,101 @@ Public Class TemplateDialogTests
         Assert.True(repo.GetSheets(read), repo.ErrDescription)
         Assert.Equal({False, True}, read.Sheets.Cast(Of cTmpSheet).OrderBy(Function(x) x.Id).Select(Function(x) x.IfProtect).ToArray())
     End Sub
+
+    ''' <summary>The table designer (CMControl.ShowTables' dialog, frmDgn_Tables) on a saved template: its tree holds the
+    ''' template's table with its fields, and the tables' grid the table.</summary>
+    <Fact>
+    Public Sub TableDesignerListsTheTemplatesTablesAndFields()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
+
+        Dim dlg As New frmDgn_Tables()
+        Dim nodes As New List(Of String), rows As New List(Of String)
+        AddHandler dlg.Shown, Sub()
+                                  Dim walk As Action(Of TreeNodeCollection) = Sub(ns)
+                                                                                  For Each n As TreeNode In ns
+                                                                                      nodes.Add(n.Text)
+                                                                                      walk(n.Nodes)
+                                                                                  Next
+                                                                              End Sub
+                                  walk(CType(dlg.Controls.Find("tv", True).Single(), TreeView).Nodes)
+                                  Dim grd As Ocx11.MyGrid = CType(dlg.Controls.Find("grdTable", True).Single(), Ocx11.MyGrid)
+                                  For r As Integer = 0 To grd.RowCount - 1
+                                      rows.Add(String.Join("|", grd.Rows(r).Cells.Cast(Of DataGridViewCell).Select(Function(c) CStr(c.Value))))
+                                  Next
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim deleted As String = "", changed As Boolean
+        dlg.ShowAndReturn(tmp.RtId, deleted, changed)
+        Assert.Empty(watch.Seen)
+        Assert.Contains(table.Name, nodes)
+        Assert.Contains("Item", nodes)
+        Assert.Contains("Qty", nodes)
+        Assert.True(rows.Single().Split("|"c).Contains(table.Name), rows.Single())
+        Assert.False(changed)
+    End Sub
+
+    ''' <summary>Saving a template as another (CMControl.TmpSaveAs' wizard, frmDgn_TmpSaveAs): the new template has the
+    ''' old one's table under the new name the wizard gives it, with its fields, and a copy of its workflow.</summary>
+    <Fact>
+    Public Sub SavingAsCopiesTheTablesUnderNewNames()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
+        Dim newName As String = db.Unique("Copy"), newTable As String = db.Unique("es_tests_copy")
+        ' The template's workbook, as the designer's save stores it.
+        Dim book As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("book") & ".xlsx")
+        IO.File.WriteAllBytes(book, {80, 75, 5, 6, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0})
+        Dim tmpRepo As New cTmpRepo()
+        tmpRepo.Connect(st, "", "")
+        Assert.True(tmpRepo.SaveFile(tmp.RtId, book, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+        ' Its workflow, as the designer saves it.
+        Dim wfRepo As New cWorkflowRepo()
+        wfRepo.Connect(st, "", "")
+        Dim wf As New cWorkflow With {.RtId = tmp.RtId, .PName = "Approval", .PDesc = "two steps", .Enable = True}
+        Assert.True(wfRepo.Save(wf), wfRepo.ErrDescription)
+
+        Dim dlg As New frmDgn_TmpSaveAs()
+        Dim boxes As Integer
+        Dim find = Function(name As String) dlg.Controls.Find(name, True).Single()
+        AddHandler dlg.Shown, Sub()
+                                  find("txtRepNo").Text = newName
+                                  find("txtRepName").Text = newName
+                                  CType(find("chkTable"), CheckBox).Checked = True
+                                  CType(find("cmdNext"), Button).PerformClick()
+                                  CType(find("gridTab"), Ocx11.MyGrid).Text(0, 2) = newTable
+                                  CType(find("cmdNext"), Button).PerformClick()
+                                  ' The wizard's closing message, answered as the user does.
+                                  Dim ok As New Timer With {.Interval = 200}
+                                  AddHandler ok.Tick, Sub()
+                                                          For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                                              boxes += 1
+                                                              box.Close()
+                                                          Next
+                                                      End Sub
+                                  ok.Start()
+                                  CType(find("cmdOK"), Button).PerformClick()
+                                  ok.Stop()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim newId As String = ""
+        dlg.ShowAndReturn(tmp.RtId, newId)
+        Assert.Empty(watch.Seen)
+        Assert.Equal(1, boxes)
+        Assert.NotEqual("", newId)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim copied As ESRtTables = repo.GetAll(newId, True, False, False)
+        Assert.Equal({newTable}, copied.Cast(Of ESRtTable).Select(Function(t) t.Name).ToArray())
+        Assert.Equal({"Item", "Qty"}, copied.Item(newTable).Fields.Cast(Of ESRtField).Select(Function(f) f.Name).ToArray())
+        ' The workflow comes along under the template's new name (the wizard's process name).
+        Dim copiedWf As cWorkflow = wfRepo.GetOne(newId)
+        Assert.NotEqual(0, copiedWf.PId)
+        Assert.NotEqual(wf.PId, copiedWf.PId)
+        Assert.Equal(newName, copiedWf.PName)
+        Assert.Equal("two steps", copiedWf.PDesc)
+    End Sub
 End Class

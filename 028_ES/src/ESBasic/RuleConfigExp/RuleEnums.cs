@@ -29,6 +29,8 @@ namespace ESBasic.RuleConfigExp
         逻值 = esDTypeLogic,
         // the rule, view and notice dialogs' names for an expression's type
         ExpBoolean = esDTypeBoolean, EES_Boolean = esDTypeBoolean, ES_TypeBool = esDTypeBoolean, enumBoolean = esDTypeBoolean, ACNT是否 = esDTypeBoolean, esLogical = esDTypeLogic, eBhLexp = esDTypeLogic, esDT_STRING = esDTypeString, esTypeString = esDTypeString, eExp_String = esDTypeString, esETxt = esDTypeString, ES_TypeInt = esDTypeNum, ExpReturnInteger = esDTypeNum, esExpUnknow = esDTypeNone, eBhExp = esDTypeVar,
+        // the detail, SMS/mail and update rules' filter and run conditions (frmDgn_RuleDet, frmDgn_RuleInsSysDT, frmDgn_RuleUpd)
+        EXP_D_TABLE = esDTypeLogic, ExpDt_NoIns = esDTypeLogic, esExpDtSys_Cls_Str_Num = esDTypeLogic,
     }
 
     /// <summary>
@@ -72,6 +74,10 @@ namespace ESBasic.RuleConfigExp
         eEdCel_ToUrl = eLinkToURL, eEdCel_ToTmp_Column = eLinkToRt, eEdCel_ToTmp_RowCol = eLinkOptionalRt, eEdCel_ToDisc_ForceFillCol = eLinkToNetDisk, TRANS_LINKTYPE_URL = eLinkToURL, TRANS_LINKTYPE_RT = eLinkToRt, TRANS_LINKTYPE_IMGRT = eLinkOptionalRt, TRANS_LINKTYPE_IMGNET = eLinkToNetDisk, NoLink = enolink, RtLink = eLinkToRt, MultyLink = eLinkOptionalRt, OuterLink = eLinkToURL, OuterWebLink = eLinkToURL,
         eXlLinkIsUrl = eLinkToURL,
         FileObj = eLinkToNetDisk, // ObmeNix's spelling: a file object
+        // The case book's and facade's names: a link to a template, to one of several, to the disk; no link.
+        LinkToSys = eLinkToRt, eXlLinkIsMax = eLinkOptionalRt, LinkIsShopDOPUS = eLinkToNetDisk, eHori = enolink,
+        // A fixed (formula) link, set again when a case opens (XlCaseBook's three names).
+        fix = 5, cell_frm = fix, AdoAutoIncrement = fix, E_LT_cellset = fix,
     }
 
     public enum Enum_ListApplyTo
@@ -213,6 +219,10 @@ namespace ESBasic.RuleConfigExp
         matchOrAppendDisplayValue = esFillOpMatchWith,
         replace_replaceAll = esFillOpSetOption,
         replace_replaceSame = esFillOpSetOption,
+        eFopNull = esFillOpSetVal, // the query rule's fields (frmDgn_RuleQry_Fld)
+        // The case book's fill operations: delete, no change, modify, fill data only, by column, clear, line scan.
+        DeleteX = 5, NoChg = 6, modify = 7, onlyFillData = 8, rulefill_byColumn = 9, rulefill_Clear = 10, rulefill_LineScan = 11,
+        roInitData = rulefill_Clear, // the case book's initial data clears the table
     }
 
     /// <summary>
@@ -253,12 +263,27 @@ namespace ESBasic.RuleConfigExp
         qry = eRuleQry,
         upd = eRuleUpd, esRuleUpdate = eRuleUpd,
         newcase = eRuleNewCase, esRuleType_NewCase = eRuleNewCase, T_RULE_NEWCASE = eRuleNewCase,
-        ins = eRuleInsDetail, insdetail = eRuleInsDetail, g_iRtInsDet = eRuleInsDetail,
+        ins = eRuleInsDetail, g_iRtInsDet = eRuleInsDetail,
+        // frmDgn_Rules: a query type with no node of its own (its count map needs it apart from ins; its batch is the query's)
+        insdetail = eRuleQrySimple,
         delDetail = eRuleDelDetail, g_iRtDelDet = eRuleDelDetail,
         ntySms = eRuleSms,
         ntyEmail = eRuleMail,
         delcase = eRuleDelCase, esRuleType_DeleteCase = eRuleDelCase, T_RULE_DELCASE = eRuleDelCase,
         newWord = eRuleNewWord, esNewWord = eRuleNewWord, newWordTemplate = eRuleNewWord,
+        // The template save-as dialog's names (frmDgn_TmpSaveAs): a new case in another template, a record's update;
+        // and another version's rule kinds, which this version saves no rule of.
+        RT_CreateOtherRecord = eRuleNewCase, RT_ModifyRecord = eRuleUpd,
+        RT_ConField = 31, RT_ToAct = 32, RT_OpenLinkForm = 33, RT_OpenWill = 34, RT_Br = 35, RT_SetConfig = 36, RT_ConfigRecord = 37,
+        // the rule dialogs of VeltaVia: the SMS, mail and user-defined rules (frmDgn_Rules, frmDgn_RuleInsSysDT, its batch
+        // dialog), the detail rules' batch and table dialogs, the template picker, the workflow task's read grid
+        insSysDT = eRuleUser, ntyMobile = eRuleMessage, para_Down = eRuleSms, para_Up = eRuleMail, Table_Ru = eRuleUser,
+        Enum_RuleType_BaseFillIn = eRuleSms, Enum_RuleType_BaseValid = eRuleMail, Enum_RuleType_BaseListFilter = eRuleUser,
+        ueSql_Del = eRuleDelDetail, ueSql_Ins = eRuleInsDetail, RT_UpD_TabOnTmp_Cond = eRuleInsDetail, RT_CalcCol_Exp = eRuleDelDetail,
+        Rt_Expr_Tmp = eRuleNewCase, Rt_Expr_TmpWord = eRuleNewWord, enmRtRead = eRuleQry, enmRtCreateable = eRuleQrySimple,
+        /// <summary>The template picker's choice of a folder (frmDgn_Rule_SelTmp's title); no rule of this version has it.</summary>
+        Rt_Expr_Dir = 38,
+        TiggerInsDt = eRuleInsDetail, ProcedureRun = eRuleProcedureExec, // the case book's
     }
 
     public enum Enum_ScenarioLayout
@@ -405,6 +430,10 @@ namespace ESBasic.RuleConfigExp
         RuleWordFill = esRuleFill, esExpUseTeRuleOfRtFillNewTabVal = esRuleFill, enumBackFill = esRuleFill, ESELT_ExpFilter = esRuleWhere, EXP_DT = esRuleWhere, esUseForRule = esRuleWhere, 审核规则 = esRuleWhere, EXP_UF_CONDITION = esURuleWhere, ue_wfRntDef = esWfCon, esExp_ViewFld = esViewFill, devView = esViewWhere, DynaSury = esNoticeWhere, ESELT_ExecCondExp = esExecCon, esExpUseFor_Filter = esFilterOnCase, ExpIsFilter = esFilterOnCase,
         // the template properties' lock expression (frmDgn_TmpProp)
         esOnlyUse4Esp = esLockExp,
+        // the hyperlink dialog's default value (not limited to one use) and the rights dialog's reading condition (frmDgn_FldHpl, frmDgn_TmpAuth)
+        eUseFor_SetDefault = esExpUseForUnknow, ES_EXPAUTH = esFilterOnCase,
+        // the query rule's field defaults and CAX reader spec (frmDgn_RuleQry_Fld, frmDgn_RuleQuery_Fld_Simple)
+        eCaxFile = esRuleFill, eSrcLookup = esRuleFill,
     }
 
     public enum Enum_esRuleOp
@@ -447,6 +476,8 @@ namespace ESBasic.RuleConfigExp
         修改 = eFill_Upd,
         // VeltaVia's case book: the query rules of a new, a read-only and a modified case
         esro_Add = eFill_New, esro_Modify = eFill_Upd, qryOnNew = eFill_New, qryOnReadOnly = eFill_ReadOnly, qryOnModify = eFill_Upd,
+        // The case book's (Enum_RuleOpFlag) ops of a rule that another application controls, and of one run when it returns.
+        roControlapp = 10, roAppReturn = 11,
     }
 
     /// <summary>
@@ -511,6 +542,8 @@ namespace ESBasic.RuleConfigExp
         Longitude,
         Latitude,
         FileFromUrl,
+        // The case book's names
+        Extension = FileExt, Size = FileLength, Time = UpdateTime, base64Desc = Base64, FIELDPROP_MD5 = MD5, FIELDPROP_SIZE = FileLength, FIELDPROP_CONTENT = Base64,
     }
 
     public enum MbMenuType
