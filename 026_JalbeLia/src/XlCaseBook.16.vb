@@ -73,213 +73,144 @@ ContinueFor:
         Return Show_Pic_(onFstShow, False, False, False, True)
     End Function
 
-    Private Function Show_Pic_(Optional ByVal onFstShow As Boolean = False,
-                               Optional ByVal removePic As Boolean = False, Optional ByVal needValidSign As Boolean = False,
-                               Optional ByVal barcode As Boolean = False,
-                               Optional ByVal triggerRule As Boolean = True) As Boolean
-        Dim s As String
-        Dim picName As String
-        Dim iR, iC, iW, iH As Integer
-        Dim bHaveThumbnail As Boolean
-        Dim iSh As Integer, rtfId As Integer, rowId As String
-        Dim hTabs As New Dictionary(Of String, String)
-        Dim hBarcodeTabs As New Dictionary(Of String, String)
-        Dim tabs As String = ""
-        Dim barcodeTabs As String = ""
-        Dim fldRng As New XlRng
-        Dim params As New cESParams
-        Dim rs1 As IESRecordset
-        Dim oFld As XlField
-        Dim oT As XlTable
-        Dim needSetRange As Boolean
-        Dim bVisible As Boolean
-        Dim sPath As String
+    Private Function Show_Pic_(Optional ByVal onFstShow As Boolean = False, Optional ByVal removePic As Boolean = False, Optional ByVal needValidSign As Boolean = False) As Boolean
+        Dim sSQL As String, iYse As Integer, iXva As Integer
+        Dim dRepeat As New Dictionary(Of String, String)
+        Dim dTmp As New Dictionary(Of String, String)
+        Dim sRG As String = "", sErrMsg As String = ""
+        Dim rngPic As New XlRng
+        Dim oParam As New cESParams
+        oParam.SetText(0, ESSQL60165, m_sKk)
+        Dim rs As IESRecordset = m_oDbaLocal.ExecQuery(ESSQL60167, oParam)
+        Using rs
+            If Not rs.eof Then
+                ' On a first show with SaveFile set, existing pictures are cleared before they are
+                ' placed again. This happens only when cached rows exist.
+                If onFstShow And m_oTmpProp.SaveFile Then
+                    Call m_oOperator.ClearOutPic()
+                End If
+                Dim objParam As New cESParams
+                Dim sBarcodeText As String = ""
+                Dim dStds2d As New Dictionary(Of String, ESStd2dBarCode)
+                Dim objStd2param As New cESParams
+                Dim rs2 As IESRecordset = Nothing
 
-        params.SetText(0, "kk", m_sKk, False, False, Nothing)
-        Using rs As IESRecordset = m_oDbaLocal.ExecQuery(
-            "select sh,r,c,path,haveThumbnail,thumbnailPath,rtfId,_ROWID_ as rowId from case_pic where kk=? and state=1",
-            params, Nothing)
-            If rs.eof Then GoTo L1
+                Do Until rs.eof
+                    Dim iSh As Integer = rs.fields(0), iR As Integer = rs.fields(1), iC As Integer = rs.fields(2), iPath As Integer = rs.fields(3), sRTFIdIndex As String = rs.fields("sPath")
+                    Dim bVisible As Boolean = rs.fields("state")
+                    Dim sPath As String
+                    ' Visible rows show the current barcode text, and hidden rows show the old
+                    ' text.
+                    If bVisible Then
+                        sPath = rs.fields("sBarcodeText")
+                    Else
+                        sPath = rs.fields("oldText")
+                    End If
 
-            ' On the first show of a saved file, pictures already on the sheet are removed first
-            ' so they are not drawn twice.
-            If onFstShow And m_oTmpProp.SaveFile Then
-                m_oOperator.deletePics()
+                    ' Rows with row 0 or an empty path are skipped.
+                    If iR > 0 AndAlso Len(sPath) Then
+                        ' A path id of 0 is looked up by sheet, row and column. It stays 0 when no
+                        ' row matches.
+                        If iPath = 0 Then
+                            objParam.Clear()
+                            objParam.SetText(0, ESSQL60168, m_sRtId)
+                            objParam.SetInt(1, ESSQL60169, iSh)
+                            objParam.SetInt(2, ESSQL60170, iR)
+                            objParam.SetInt(3, ESSQL60171, iC)
+
+                            sSQL = ESSQL60172
+                            rs2 = m_oDbaLocal.ExecQuery(sSQL, objParam)
+                            Using rs2
+                                If Not rs2.eof Then
+                                    iPath = rs2.fields(0)
+                                End If
+                            End Using
+                        End If
+                        Dim tabfld As XlField = m_oXlTabs.GetFld(iPath)
+                        If tabfld Is Nothing Then
+                            ' Jumping to ContinueDo still reaches MoveNext, so skipped rows do not
+                            ' stall the loop.
+                            GoTo ContinueDo
+                        End If
+                        If tabfld.BaseType = CESEnum_BaseType.PicO Then
+                            '现普通表
+                            Dim bChanged As Boolean = False
+                            Dim yTab As XlTable = tabfld.Parent
+                            '普通表自动获取定位单元格
+                            If yTab.Style = CESEnum_TabStyle.simple AndAlso (Not iR = tabfld.Rng.r1 Or Not iC = tabfld.Rng.c1) Then
+                                iR = tabfld.Rng.r1
+                                iC = tabfld.Rng.c1
+                                bChanged = True
+                            End If
+                            ' A signature that fails validation is not placed. Its table's field
+                            ' data is shown instead.
+                            If needValidSign AndAlso tabfld.StdType = CESEnum_StdType.Sign AndAlso Not ValidSign_("v1-sign-" & tabfld.fldId.ToString) Then
+                                ShowDataOnFlds("m" & yTab.TabId & "f" & tabfld.fldId.ToString, True, False)
+                            Else
+                                If iR Then
+                                    ' Barcodes are decoded only on later shows, never on the
+                                    ' first. Only decoded cells widen rngPic, which later goes to
+                                    ' CreTriggerObjs.
+                                    If onFstShow = False AndAlso CheckDecodeFld(tabfld) Then
+                                        If Not DecodeBarcode(sPath, iR, iC, tabfld, dStds2d, dRepeat, sRG, dTmp, sErrMsg, "") Then
+                                            GoTo ContinueDo
+                                        End If
+                                        ' rngPic grows to cover every decoded cell on the first
+                                        ' sheet seen. Cells on other sheets do not extend it.
+                                        ' After (3,2) and then (5,7), r1 and c1 stay 3 and 2, and
+                                        ' r2 and c2 become at least 5 and 7.
+                                        If rngPic.r1 = 0 Then
+                                            rngPic.SetRng(iR, iC, , , tabfld.sheetId)
+                                        ElseIf tabfld.sheetId = rngPic.sheetIdx Then
+                                            With rngPic
+                                                .r1 = Min(.r1, iR)
+                                                .c1 = Min(.c1, iC)
+                                                .r2 = Max(.r2, iR)
+                                                .c2 = Max(.c2, iC)
+                                            End With
+                                        End If
+                                    End If
+                                    '插入图片
+                                    Dim bVisible1 As Boolean = CheckFldVisible(iPath)
+                                    Dim bIsStamp As Boolean = False
+                                    If tabfld.StdType = CESEnum_StdType.Stamp Then
+                                        bIsStamp = True
+                                    End If
+                                    Call m_oOperator.ShowPicBase(iSh, iR, iC, sPath, sBarcodeText, bVisible1, bIsStamp, tabfld.fld2dBarcodeType)
+
+                                    ' With removePic set, the path is queued in m_oClearFiles.
+                                    If removePic Then
+                                        m_oClearFiles.Add(sPath)
+                                    End If
+                                    ' iYse and iXva are written to the cache as they stand after
+                                    ' this call.
+                                    Call m_oOperator.InsPicture(iSh, iR, iC, iYse, iXva)
+                                    sSQL = ESSQL60173
+                                    If bChanged Then
+                                        sSQL &= ESSQL60174 & iR & ESSQL60175 & iC
+                                    End If
+                                    sSQL &= ESSQL60176
+                                    objStd2param.SetText(0, ESSQL60178, sBarcodeText)
+                                    objStd2param.SetInt(1, ESSQL60179, iYse)
+                                    objStd2param.SetInt(2, ESSQL60180, iXva)
+                                    objStd2param.SetText(3, ESSQL60181, m_sKk)
+                                    objStd2param.SetText(4, ESSQL60182, sRTFIdIndex)
+                                End If
+                            End If
+                        End If
+                    End If
+ContinueDo:
+                    rs.MoveNext()
+                Loop
+                m_oDbaLocal.ExecSql(sSQL, objStd2param)
             End If
-
-            Dim params1 As New cESParams
-            picName = ""
-            Dim barcodes As New Dictionary(Of String, ESStd2dBarCode)
-            Dim paramsPic As New cESParams
-            rs1 = Nothing
-
-            Do Until rs.eof
-                iSh = rs.fields("sh")
-                iR = rs.fields("r")
-                iC = rs.fields("c")
-                rtfId = rs.fields("rtfId")
-                rowId = rs.fields("rowId")
-                ' A thumbnail, when present, is shown instead of the full file.
-                bHaveThumbnail = rs.fields("haveThumbnail")
-                If bHaveThumbnail Then
-                    sPath = rs.fields("thumbnailPath")
-                Else
-                    sPath = rs.fields("path")
-                End If
-                ' Rows without a position or a path are skipped here; the cleanup after the loop
-                ' deletes them.
-                If iR <= 0 Then GoTo continueFor
-
-                If Len(sPath) = 0 Then GoTo continueFor
-
-                ' A rtfId of 0 is looked up by which template field contains the cell; if nothing
-                ' matches, it stays 0 and GetFld below decides.
-                If rtfId = 0 Then
-                    params1.Clear()
-                    params1.SetText(0, "rtId", m_sRtId, False, False, Nothing)
-                    params1.SetInt(1, "sh", iSh, False, Nothing)
-                    params1.SetInt(2, "r", iR, False, Nothing)
-                    params1.SetInt(3, "c", iC, False, Nothing)
-                    '只有老模板时才使用此SQL取rtfId,新模板不需要此操作
-                    s = "select rtfId from ES_v_rtfs where rtId=? and sheetId=? and ? between RF and RT and ? between CF and CT "
-                    rs1 = m_oDbaLocal.ExecQuery(s, params1, Nothing)
-
-                    Using rs1
-                        If Not rs1.eof Then
-                            rtfId = rs1.fields(0)
-                        End If
-                    End Using
-                End If
-
-                oFld = m_oXlTabs.GetFld(rtfId)
-
-                If oFld Is Nothing Then
-                    GoTo continueFor
-                End If
-
-                If oFld.BaseType <> CESEnum_BaseType.xdbPicture Then GoTo continueFor
-
-                needSetRange = False
-                oT = oFld.Parent
-
-                ' In vertical tables the field range is authoritative; needSetRange writes the
-                ' corrected cell back into case_pic.
-                If oT.Style = CESEnum_TabStyle.TABSTYLE_VERT Then
-
-                    '纵表时, 图片信息要以字段的Rng为准
-                    If iR <> oFld.Rng.r1 Or iC <> oFld.Rng.c1 Then
-                        iR = oFld.Rng.r1
-                        iC = oFld.Rng.c1
-
-                        '跟成行的SQL一起用
-                        needSetRange = True
-                    End If
-                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ OrElse
-                        oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
-
-                    ' And binds tighter than Or, so this runs for every barcode call but for
-                    ' signatures only after the first show. The stored cell is moved by the gap
-                    ' between the template field origin and the field's current origin. For
-                    ' example, iR=6, Rf=5 and r1=8 gives 6-(5-8)=9.
-                    If barcode OrElse oFld.isSignature AndAlso Not onFstShow Then
-                        Dim oRtf As ESRtField = m_oTabs.FindFld(rtfId)
-                        If oRtf.Rf <> oFld.Rng.r1 OrElse oRtf.Cf <> oFld.Rng.c1 Then
-                            iR = iR - (oRtf.Rf - oFld.Rng.r1)
-                            iC = iC - (oRtf.Cf - oFld.Rng.c1)
-
-                            '跟成行的SQL一起用
-                            needSetRange = True
-                        End If
-                    End If
-
-                End If
-
-                '加载数据时验证签章
-                If needValidSign AndAlso oFld.StdType = CESEnum_StdType.xdbSign AndAlso Not ValidSign_("F" & oFld.fldId.ToString()) Then
-
-                    Call Me.ShowDataOnFlds("T" & CType(oT.TabId, String) & ":F" & oFld.fldId.ToString(), True, False, False)
-                    GoTo continueFor
-                End If
-
-                ' A shift above can still leave row 0.
-                If iR = 0 Then GoTo continueFor
-
-                '加载数据时解析条码
-                If Not onFstShow AndAlso Me.CheckDecodeFld(oFld) Then
-                    If Not Me.DecodeBarcode(sPath, iR, iC, oFld, barcodes, hTabs, tabs, hBarcodeTabs, barcodeTabs, "") Then
-                        GoTo continueFor
-                    End If
-
-                    ' fldRng grows into the bounding box of decoded cells. r1=0 means unset, and
-                    ' only cells on the first decoded sheet extend it.
-                    If fldRng.r1 = 0 Then
-                        fldRng.SetRng(iR, iC, -1, -1, oFld.sheetId)
-                    ElseIf oFld.sheetId = fldRng.sheetIdx Then
-                        With fldRng
-                            .r1 = ModESClient.Min(.r1, iR)
-                            .c1 = ModESClient.Min(.c1, iC)
-                            .r2 = ModESClient.Max(.r2, iR)
-                            .c2 = ModESClient.Max(.c2, iC)
-                        End With
-                    End If
-                End If
-
-                bVisible = CheckFldVisible(rtfId)
-
-                Dim needCompress As Boolean = False
-                If oFld.StdType = CESEnum_StdType.xdbExcel Then
-                    needCompress = True
-                End If
-
-                ' On the first show the files are already current, so only the watch is
-                ' registered.
-                If Not onFstShow Then
-                    FileChange(oFld, iSh, iR, iC, sPath, "")
-                End If
-                AddFileWatch(oFld, sPath)
-
-                ' The last flag is False only for signature fields.
-                If m_oOperator.AddPicture(iSh, iR, iC, sPath, picName, bVisible, needCompress, oFld.fld2dBarcodeType,
-                                          Not (oFld.StdType = CESEnum_StdType.xdbSign), iW, iH) Then
-
-                End If
-
-                If removePic Then
-                    m_oClearFiles.Add(sPath)
-                End If
-
-                s = "update case_pic set name=?,w=?,h=?"
-                ' iR and iC are Integers, so concatenating them needs no quoting.
-                If needSetRange Then
-                    s &= ",r = " & iR & ",c = " & iC
-                End If
-
-                s &= " where kk=? and rowid=?"
-                paramsPic.SetText(0, "name", picName, False, False, Nothing)
-                paramsPic.SetInt(1, "w", iW, False, Nothing)
-                paramsPic.SetInt(2, "h", iH, False, Nothing)
-                paramsPic.SetText(3, "kk", m_sKk, False, False, Nothing)
-                paramsPic.SetText(4, "ROWID", rowId, False, False, Nothing)
-                m_oDbaLocal.ExecSql(s, paramsPic, Nothing, False, Nothing)
-continueFor:
-                rs.movenext()
-            Loop
         End Using
-L1:
-        ' Runs even when no rows were pending. It drops rows that cannot be shown (no row, or
-        ' neither path set), then marks every row of this case as shown (state 0), so the next
-        ' call only picks up newly added rows.
-        s = "delete from case_pic where kk = ? and state = 1 and (r = 0 or (path = '' and thumbnailPath = ''))"
-        m_oDbaLocal.ExecSql(s, params, Nothing, False, Nothing)
-
-        s = "update case_pic set state=0 where kk=?"
-        m_oDbaLocal.ExecSql(s, params, Nothing, False, Nothing)
-
-        ' Triggers fire even when nothing was decoded; the collections are then empty and fldRng
-        ' is unset.
-        If triggerRule Then
-            CreTriggerObjs(hTabs, tabs, hBarcodeTabs, barcodeTabs, True, fldRng, True)
-        End If
+        ' These statements run even when no cached rows were found.
+        sSQL = ESSQL60183
+        m_oDbaLocal.ExecSql(sSQL, oParam)
+        sSQL = ESSQL60205
+        m_oDbaLocal.ExecSql(sSQL, oParam)
+        Call CreTriggerObjs(dRepeat, sRG, dTmp, sErrMsg, True, rngPic)
         Return True
     End Function
 
@@ -418,272 +349,10 @@ label:
         Return True
     End Function
 
-    '用于单纯的设置签章数据,不生效、不触发规则
-    Public Function SetSignContent(ByVal RtfId As Integer, ByVal RtId As String, ByVal RttId As Integer,
-                                   ByVal SignId As Integer) As Boolean
-        ' The current sheet values are stored in the local database before the sign record is set.
-        Xl_2_localDb(False, False)
 
-        If m_oSignRcs Is Nothing Then
-            m_oSignRcs = New ESSignRcInfos
-        End If
 
-        Dim oSignRc As ESSignRcInfo
-        Dim prtfids As String
-        prtfids = m_oActF.m_oFldStdList(0).FldSign.BindRtfIds '获取该对象的绑定rtfId串
-        oSignRc = New ESSignRcInfo
-        oSignRc.RtfId = RtfId
-        oSignRc.RtId = RtId
-        oSignRc.RttId = RttId
-        oSignRc.SignId = SignId
-        oSignRc.changed = True
 
-        ' Any earlier record for this field is replaced, and changed=True marks it for saving.
-        If m_oSignRcs.ContainsKey("F" & oSignRc.RtfId.ToString) Then
-            m_oSignRcs.Remove("F" & oSignRc.RtfId.ToString)
-        End If
-        m_oSignRcs.Add("F" & oSignRc.RtfId.ToString, oSignRc, 0)
-    End Function
 
-    '绑定字段要重新验证
-    Private Function ValidSign_(ByVal rtfId As String) As Boolean
-        Dim sCurValue As String = ""
-        Dim oRtField As ESRtField
 
-        oRtField = New ESRtField
-
-        ' Records are loaded once per case on first need and reused afterwards.
-        If m_oSignRcs Is Nothing Then
-            Dim [oR] As ESSignRcRepo
-            [oR] = New ESSignRcRepo
-            Call [oR].Connect(g_newConnState, "", "")
-            m_oSignRcs = [oR].GetListByRcId(RcId)
-        End If
-
-        Dim oSignRc As ESSignRcInfo
-        ' rtfId is the record key, "F" followed by the field id, not a bare number.
-        oSignRc = m_oSignRcs.Item(rtfId)
-        If oSignRc Is Nothing Then Return False
-
-        If oSignRc.BindRtfIds <> "" Then
-            '如果是绑定关系则比对其绑定字段
-            sCurValue = g_oEMnew.GetSignFldsValues(KK, RtId, oSignRc.BindRtfIds)
-        ElseIf oSignRc.ProtectContent <> "" Then
-            '如果绑定字段的值被删除、改动过则清除该印章图片
-            oRtField = m_oTabs.Item("T" & oSignRc.RttId.ToString).Fields.Item("F" & oSignRc.RtfId.ToString)
-            sCurValue = g_oEMnew.GetSignFldsValues(KK, RtId, oRtField.FldStdList(0).FldSign.BindRtfIds)
-        End If
-
-        ' On a mismatch the stamp picture is deleted from the local database and False is
-        ' returned.
-        If sCurValue = oSignRc.ProtectContent Then
-            ValidSign_ = True
-        Else
-            g_oEMnew.DeletePicFromLocalDB(m_sKk, oSignRc.RtId, oSignRc.RttId, oSignRc.RtfId, LoadResString("R28630", "签名已失效"))
-        End If
-    End Function
-
-    Private Function GetBarcode(ByVal stdId As Integer,
-                                ByRef hBarcodes As Dictionary(Of String, ESStd2dBarCode)) As ESStd2dBarCode
-        Dim [oR] As ESStd2dBarCodeRepo = New ESStd2dBarCodeRepo
-        Dim isNeedSearch As Boolean
-        ' Without a cache every call queries the repository; with one, each stdId is fetched once.
-        If hBarcodes Is Nothing Then
-            isNeedSearch = True
-        Else
-            isNeedSearch = Not hBarcodes.ContainsKey(stdId)
-        End If
-
-        If isNeedSearch Then
-            Dim res = New ESStd2dBarCode
-
-            Call [oR].Connect(g_newConnState, "", "")
-
-            res = [oR].GetOne(stdId)
-            ' A missing record raises the repository error rather than returning Nothing.
-            If res Is Nothing Then
-                Err.Raise([oR].ErrNumber, , [oR].ErrDescription)
-            End If
-
-            If hBarcodes IsNot Nothing Then
-                hBarcodes.Add(stdId, res)
-            End If
-
-            Return res
-        Else
-            Return hBarcodes.Item(stdId)
-        End If
-    End Function
-
-    Private Function DecodeBarcode(ByVal path As String, ByVal lr As Integer, ByVal lc As Integer, ByRef oFld As XlField,
-                                   Optional ByRef hBarcodes As Dictionary(Of String, ESStd2dBarCode) = Nothing,
-                                   Optional ByRef hTabs As Dictionary(Of String, String) = Nothing,
-                                   Optional ByRef tabs As String = "",
-                                   Optional ByRef hBarcodeTabs As Dictionary(Of String, String) = Nothing,
-                                   Optional ByRef barcodeTabs As String = "",
-                                   Optional ByVal result As String = "") As Boolean
-        ' Below feature level 2 nothing is decoded, yet True is returned so callers carry on as if
-        ' decoding succeeded.
-        If g_newConnState.loginInfo.feature < 2 Then
-            Return True
-        End If
-        Dim oldProtect = False
-        Try
-            Dim tmp() As String
-            Dim oT As XlTable
-            Dim i As Integer
-            Dim barcodeRes As String, iR As Integer, iC As Integer
-
-            ' Cells may be protected; the previous state is restored in Finally only if the book
-            ' was protected before.
-            oldProtect = UnProtectBook(False)
-
-            ' A result passed in skips reading the image file.
-            If Len(result) > 0 Then
-                barcodeRes = result
-            Else
-                Dim helper = New BarcodeHelper
-                barcodeRes = helper.DecodeFile(path)
-            End If
-            If Len(barcodeRes) = 0 Then
-                Return False
-            End If
-
-            Dim barcode = GetBarcode(oFld.m_oFldStdList.Item(0).StdId, hBarcodes)
-
-            tmp = Split(barcodeRes, barcode.SplitChars)
-            Dim bindFldsCount = oFld.m_oFldIdBinds.Count
-
-            Dim tmpLength = CType(UBound(tmp) + 1, Integer)
-            If bindFldsCount = 0 Then
-                Return False
-            End If
-            For i = 0 To bindFldsCount - 1
-                Dim oFldTemp = m_oXlTabs.GetFld(oFld.m_oFldIdBinds.Item(i).BindRtfId)
-
-                If oFldTemp Is Nothing Then Continue For
-
-                oT = oFldTemp.Parent
-                ' Vertical fields have one fixed cell. Horizontal fields take the picture's row,
-                ' check tables take the picture's column, and other tables decide by headMark.
-                If oT.Style = CESEnum_TabStyle.TABSTYLE_VERT Then
-                    iR = oFldTemp.Rng.r1
-                    iC = oFldTemp.Rng.c1
-                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ Then
-                    iR = lr
-                    iC = oFldTemp.Rng.c1
-                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
-                    iR = oFldTemp.Rng.r1
-                    iC = lc
-                Else
-                    If oFldTemp.headMark = 1 Then
-                        iR = lr
-                        iC = oFldTemp.Rng.c1
-                    ElseIf oFldTemp.headMark = 2 Then
-                        iR = oFldTemp.Rng.r1
-                        iC = lc
-                    Else
-                        ' An unknown layout aborts with False, but values already written to
-                        ' earlier bound fields stay on the sheet.
-                        Return False
-                    End If
-                End If
-
-                ' When the decoded text has fewer parts than there are bound fields, the remaining
-                ' bound fields are cleared. For example, two parts and three bindings leave the
-                ' third field empty.
-                If i + 1 > tmpLength Then
-                    m_oOperator.setRngVal_1("", oFldTemp.sheetId, iR, iC, oFldTemp.BaseType,
-                                            False, False, False, False, False)
-                Else
-                    m_oOperator.setRngVal_1(tmp(i), oFldTemp.sheetId, iR, iC, oFldTemp.BaseType,
-                                            False, False, False, False, False)
-                End If
-
-                Call GetTriggerObjs(oT.LocalName, oFldTemp, hTabs, tabs, hBarcodeTabs, barcodeTabs, "")
-            Next
-            Return True
-
-        Catch ex As Exception
-            Call EchoError(-1, ex.Message, "decodeBarcode", True, 0)
-
-        Finally
-            If oldProtect Then
-                Call ProtectBook(0)
-            End If
-        End Try
-        Return False
-    End Function
-
-    Private Function CheckDecodeFld(ByRef oFld As XlField) As Boolean
-        ' Only 2D barcode fields whose first standard uses auto-numbering are decoded.
-        Return oFld.is2dBarcode AndAlso oFld.m_oFldStdList.Count > 0 AndAlso oFld.m_oFldStdList.Item(0).UseTypeOf2dBarcode = CesEnum_UseTypeOf2dBarcode.UseTypeOf2dBarcode_AutoNumber
-    End Function
-
-    ''' <summary>
-    ''' 将传入多个文件路径整理为一个对待插入的路径集合，然后处理之。
-    ''' </summary>
-    ''' <param name="path">路径</param>
-    ''' <param name="picOrLink">可能期望的插入图片或链接的类型</param>
-    Friend Sub AddPictureOrLink(ByVal path As String, ByVal picOrLink As CESEnum_PicOrLink, ByVal fileSizeLimit As String,
-                                ByVal autoCompress As Boolean)
-        Dim res() As String = path.Split("|")
-        Dim length = res.Length
-        ' A single file, or a multi-value field, takes the whole string in one call at the active
-        ' cell.
-        If length = 1 OrElse m_oActF.IsMulti() Then
-            If picOrLink = CESEnum_PicOrLink.PICORLINK_Pic Then
-                AddPicture(path, 0, 0, 0, fileSizeLimit, autoCompress)
-            Else
-                AddLink(path, 0, 0, 0, fileSizeLimit, "")
-            End If
-        Else
-            Dim sheetId = m_oOperator.activeSheetId
-            Dim beginRow = m_oOperator.activeRow
-            Dim beginCol = m_oOperator.activeColumn
-            Dim oT = ActT
-            ' For other table styles no file is added.
-            If oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ OrElse oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
-                Dim row1 = oT.Rng.r1
-                Dim row2 = oT.Rng.r2
-                Dim col1 = oT.Rng.c1
-                Dim col2 = oT.Rng.c2
-                ' cellCount is the number of cells from the active cell to the table end. For
-                ' example, rows 3 to 10 with the active row at 8 give 3 cells, so 5 files need 2
-                ' inserted rows.
-                Dim cellCount As Integer
-                If oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ Then
-                    cellCount = row2 - beginRow + 1
-                ElseIf oT.Style = CESEnum_TabStyle.TABSTYLE_CHK Then
-                    cellCount = col2 - beginCol + 1
-                End If
-                If cellCount < length Then
-                    ' If the table cannot extend, files beyond the last cell are dropped by the
-                    ' loop below.
-                    If oT.ExtDownward OrElse oT.ExtRightward Then
-                        InsertRow(oT.Style, sheetId, If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginRow, beginCol),
-                                  length - cellCount, oT, 0, False, False, False, False)
-                        cellCount = length
-                    End If
-                End If
-                For i As Integer = 0 To res.Length - 1
-                    If i >= cellCount Then
-                        Exit For
-                    End If
-                    If picOrLink = CESEnum_PicOrLink.PICORLINK_Pic Then
-                        AddPicture(res(i), sheetId,
-                                   If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginRow + i, beginRow),
-                                   If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginCol, beginCol + i),
-                                   fileSizeLimit, autoCompress)
-                    Else
-                        AddLink(res(i), sheetId,
-                                If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginRow + i, beginRow),
-                                If(oT.Style = CESEnum_TabStyle.TABSTYLE_HORZ, beginCol, beginCol + i),
-                                fileSizeLimit, "")
-                    End If
-                Next
-            End If
-        End If
-    End Sub
 
 End Class

@@ -62,6 +62,8 @@ namespace CommonLib
         DlgViewList = edit,
         TxzList = create,
         CreateOrOpen = showOrCreate,
+        // the hyperlink dialog's fifth way (frmDgn_FldHpl's item 4, quick entry into the linked case)
+        eEdCel_toNode = showOrCreate,
     }
 
     public enum ESClassType:int
@@ -95,6 +97,7 @@ namespace CommonLib
         MainDb = eDataInServerDB,
         // VeltaVia's case book before a save: the values in the book's cells, not the server's (its rule variables)
         DBCtlsInBook_NoCurRowInGrids_NoSubTabs_NoSubResult = eDataInLocalDB,
+        XlDialog = eDataInLocalDB, // the case book's name of the same
     }
 
     public enum Enum_DataRef_ObjType
