@@ -237,11 +237,6 @@ Partial Public Class CveltaVia
         m_oCVbaPub = New CVbaPub
     End Sub
 
-    ''' <summary>Runs callback with state (the facade runs on the host's thread).</summary>
-    Private Sub Invoke(callback As System.Threading.SendOrPostCallback, state As Object, wait As Boolean)
-        callback(state)
-    End Sub
-
     ''' <summary>Opens a case that a rule asks to open after a save: "rcId[,1 for read-only]".</summary>
     Private Sub Opencase_(state As Object)
         Dim f() As String = TryCast(state, String())

@@ -390,9 +390,11 @@ Friend NotInheritable Class PubConst
     Public Const TimeNumAppend As String = ".jpg"
 End Class
 
-''' <summary>The delegates the dialogs hand to BeginInvoke (frmDgn_TmpSave).</summary>
-Friend NotInheritable Class PubDelegate
+''' <summary>The delegates the dialogs hand to BeginInvoke (frmDgn_TmpSave), and the add-in's co-editing helper
+''' (ESShareDocHelper: a case's id, an update's id and its stack).</summary>
+Public NotInheritable Class PubDelegate
     Friend Delegate Sub dl_0()
+    Public Delegate Sub dl_3(Of T1, T2, T3)(a1 As T1, a2 As T2, a3 As T3)
 End Class
 
 ''' <summary>The rule input dialog's lists (frmRun_RuleInput), as the core's cRuleAgent writes and reads them: the inputs

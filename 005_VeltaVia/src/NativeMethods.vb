@@ -21,6 +21,37 @@ Friend NotInheritable Class NativeMethods
         Return IntPtr.Zero
     End Function
 
+    ' The registry calls (the add-in's ExcelAddin.delRegKey) on the managed registry: a key opened is kept under its handle.
+    Friend Const HKEY_CURRENT_USER As Integer = &H80000001
+    Private Shared ReadOnly s_keys As New Dictionary(Of Integer, Microsoft.Win32.RegistryKey)
+
+    Friend Shared Function RegOpenKeyEx(hKey As Integer, subKey As String, options As Integer, samDesired As Integer, ByRef result As Integer) As Integer
+        If hKey <> HKEY_CURRENT_USER Then Return 6
+        Dim k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
+        If k Is Nothing Then Return 2
+        SyncLock s_keys
+            result = s_keys.Count + 1
+            s_keys(result) = k
+        End SyncLock
+        Return 0
+    End Function
+
+    ''' <summary>The name of the value index of the open key hKey; 259 (no more items) past the last.</summary>
+    Friend Shared Function RegEnumValue(hKey As Integer, index As Integer, name As System.Text.StringBuilder, ByRef nameLen As Integer,
+                                        reserved As Integer, ByRef type As Integer, ByRef data As Integer, ByRef dataLen As Integer) As Integer
+        Dim names() As String = s_keys(hKey).GetValueNames()
+        If index >= names.Length Then Return 259
+        name.Clear().Append(names(index))
+        nameLen = names(index).Length
+        Return 0
+    End Function
+
+    Friend Shared Function RegDeleteValue(hKey As Integer, valueName As String) As Integer
+        If s_keys(hKey).GetValue(valueName) Is Nothing Then Return 2
+        s_keys(hKey).DeleteValue(valueName)
+        Return 0
+    End Function
+
     Friend Shared Function GetForegroundWindow() As IntPtr
         Return If(Form.ActiveForm Is Nothing, IntPtr.Zero, Form.ActiveForm.Handle)
     End Function

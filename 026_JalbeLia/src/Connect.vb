@@ -43,8 +43,10 @@ Public Class Connect
         RibbonController.SetRibbonUi(ribbonUI)
     End Sub
 
+    ''' <summary>A ribbon command goes to the add-in's operator, whose ButtonClick ConnectBase dispatches by the command's
+    ''' onAction in CustomUIState (the login, help, about, the dynamic menus, else buttonClick).</summary>
     Public Sub Button_Click(control As IRibbonControl)
-        m_oConnectBase.buttonClick(control.Id)
+        AppState.XlOperator.Click(control.Id)
     End Sub
 
     ''' <summary>A command's node in the ribbon's state says whether it shows (as buttonClick reads it).</summary>

@@ -971,7 +971,7 @@ Friend Class ConnectBase
             If _bLogined = False Then
                 Exit Function
             End If
-            Return g_oXlMain.UnProtectBook(fileName, False)
+            Return g_oXlMain.UnProtectBook(fileName)
         Catch excep As System.Runtime.InteropServices.COMException
             m_oOperator.logout()
             Return False

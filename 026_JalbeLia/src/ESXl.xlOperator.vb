@@ -51,7 +51,7 @@ Module AppState
 
     Public CurrentUser As ESUser
     Public Home As ESHome
-    Public XlMain As JalbeLia.ESXlMain
+    Public XlMain As ESXlMain
     Public SessionManager As cESM
     Public UserOptions As CESType_UserOption
     Public HostName As String

@@ -74,6 +74,8 @@ Friend Module modAddin
     Friend g_bIsOffice365 As Boolean
     ''' <summary>Set while the add-in closes books itself, so that the host's close event leaves them alone.</summary>
     Friend g_bPassClose As Boolean
+    ''' <summary>The add-in's main object (VeltaVia's facade CveltaVia), created by outerLogin.</summary>
+    Friend g_oXlMain As ESXlMain
 
     Friend Function ItemExists(ByVal itemName As String, ByVal itemList As String, ByVal splitChar As String) As Boolean
         Return PubFunc.ItemExists(itemName, itemList, splitChar)
@@ -85,6 +87,20 @@ Friend Module modAddin
 
     Friend Sub ShowError(ByVal ex As Exception, ByVal source As String)
         ShowError(ex.Message, source)
+    End Sub
+
+    ''' <summary>Enables or disables the host's built-in menu commands ids (CESEnum_ExlMenu).</summary>
+    Friend Sub dealExlMenu(ByVal enable As Boolean, ByVal ParamArray ids() As CESEnum_ExlMenu)
+        For Each id As CESEnum_ExlMenu In ids
+            m_oXl.CommandBars.FindControl(Id:=CInt(id)).Enabled = enable
+        Next
+    End Sub
+
+    ''' <summary>Enables or disables the host's toolbars by name.</summary>
+    Friend Sub EnableExlTool(ByVal enable As Boolean, ByVal ParamArray names() As String)
+        For Each name As String In names
+            m_oXl.CommandBars(name).Enabled = enable
+        Next
     End Sub
 End Module
 
@@ -146,6 +162,30 @@ Friend NotInheritable Class KeyboardHelper
 End Class
 
 ''' <summary>The ribbon's top menus whose items the add-in fills at run time (TopMenu_2, TopMenu_3 in the ribbon's state).</summary>
+''' <summary>The host's built-in menu commands that the add-in locks (ExcelAddin.dealExlMenu), by their control ids in the
+''' host's command bars.</summary>
+Friend Enum CESEnum_ExlMenu
+    DeleteSheet = 1
+    insertSheet
+    renameSheet
+    moveSheet
+    Cut
+    Top_InsertSheet
+    hideSheet
+    unHideSheet
+    protectMenu
+    ExlVba
+    canEdit
+    protectSheet
+    protectWorkBook
+    ShareWorkBook
+    Macro
+    REC
+    Safety
+    VBAEditor
+    viewCode
+End Enum
+
 Friend Enum CESEnum_TopMenu
     Reports = 2
     Design = 3
@@ -181,3 +221,10 @@ Friend Module CustomUIState
         Return getNode("TopMenu_" & CInt(topMenu))
     End Function
 End Module
+
+''' <summary>The add-in's help: the host's own help window (ConnectBase.ShowHelp).</summary>
+Friend NotInheritable Class BaseForm
+    Friend Shared Sub ShowHelp()
+        m_oXl.Help()
+    End Sub
+End Class

@@ -123,11 +123,9 @@ Public Class JalbeLiaOperator
                        isCaxForm As Boolean, needRestoreWorkBench As Boolean, rcId As String, caller As Object,
                        bannerId As Integer, Optional recent As Boolean = True,
                        Optional transData As Dictionary(Of Int32, String) = Nothing) Implements IJalbeLiaOperator.NewCase
-        ' The argument just before transData is always Nothing from this entry point.
         AppState.XlMain.Invoke(
             New SendOrPostCallback(Sub() AppState.XlMain.NewCase(rtId, rtName, isNextOne, keyOfLastbook, isCaxForm,
-                                                        needRestoreWorkBench, rcId, caller, bannerId, recent, Nothing,
-                                                        transData)), Nothing, False)
+                                                        needRestoreWorkBench, rcId, caller, bannerId, recent)), Nothing, False)
     End Sub
 
     ''' <summary>
@@ -165,8 +163,7 @@ Public Class JalbeLiaOperator
         AppState.XlMain.Invoke(
             New SendOrPostCallback(Sub()
                                        AppState.XlMain.OpenCase(rcId, isReadonly, wiId, "", isCaxForm, True, caller, noCheckAuth, _
-                                                       False, bannerId, False, "", True, canUpd, canRedo, showWi, False, _
-                                                       False)
+                                                       False, bannerId, False, "", True, canUpd, canRedo, showWi, False)
 
                                        '结果上传
                                        If [async] IsNot Nothing Then
@@ -188,7 +185,7 @@ Public Class JalbeLiaOperator
         AppState.XlMain.Invoke(New SendOrPostCallback(Sub()
                                                  AppState.XlMain.OpenCase(rcId, True, wiId,
                                                                      "", False, False, Nothing, True, False, bannerId,
-                                                                     False, "", True, False, False, False, False, False)
+                                                                     False, "", True, False, False, False, False)
 
                                                  AppState.XlMain.CaseCopyNew(True)
 
@@ -304,14 +301,14 @@ Public Class JalbeLiaOperator
                          Optional ByVal fileType As CESEnum_ExportFileType = CESEnum_ExportFileType.ExportFileNormal,
                          Optional ByVal waterMarkXml As String = "") Implements IJalbeLiaOperator.SaveAsRep
         ' The False before waterMarkXml is fixed for every call from this entry point.
-        AppState.XlMain.SaveAsRep(rcId, nameType, num, caseName, fileType, False, waterMarkXml)
+        AppState.XlMain.SaveAsRep(rcId, nameType, num, caseName, fileType)
     End Sub
 
     '引擎另存,新建记录时启动EXCEL时使用
     Public Function CaseSaveAs(filePath As String, rtId As String, rtName As String, ByRef nextWfts As String, Optional resave As Boolean = False) As String Implements IJalbeLiaOperator.CaseSaveAs
         ' nextWfts is ByRef, so the callee's value is returned to the caller alongside the result
         ' string.
-        Return AppState.XlMain.CaseSaveAs(filePath, rtId, rtName, nextWfts, resave)
+        Return AppState.XlMain.CaseSaveAs(filePath, rtId, rtName, nextWfts)
     End Function
 
     '引擎保存—提供EXCEL调用 
@@ -377,7 +374,7 @@ Public Class JalbeLiaOperator
     End Function
 
     Public Sub AddInitData(rtId As String, destFieldName As String, srcField As Object, Optional isValue As Boolean = True) Implements IJalbeLiaOperator.AddInitData
-        AppState.XlMain.AddInitData(rtId, destFieldName, srcField, isValue)
+        AppState.XlMain.AddInitData(destFieldName, srcField, isValue)
     End Sub
 
 End Class

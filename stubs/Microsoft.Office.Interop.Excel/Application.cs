@@ -119,6 +119,9 @@ namespace Microsoft.Office.Interop.Excel
         }
 
         /// <summary>The host closes: add-ins are disconnected and the workbooks closed without saving.</summary>
+        /// <summary>The host's help window; the stand-in host has no help content to show.</summary>
+        public void Help(object HelpFile = null, object HelpContextID = null) { }
+
         public void Quit()
         {
             COMAddIns.DisconnectAll();

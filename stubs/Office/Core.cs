@@ -68,13 +68,22 @@ namespace Microsoft.Office.Core
         public bool Visible { get; set; } = true;
     }
 
+    /// <summary>A built-in command of the host's menus, found by its control id.</summary>
+    public class CommandBarControl
+    {
+        public CommandBarControl(int id) { Id = id; }
+        public int Id { get; }
+        public bool Enabled { get; set; } = true;
+        public bool Visible { get; set; } = true;
+    }
+
     /// <summary>The host's built-in pop-up bars, by the names the add-in looks for.</summary>
     public class CommandBars : IEnumerable
     {
         private readonly List<CommandBar> m_bars = new List<CommandBar>();
         public CommandBars()
         {
-            foreach (var name in new[] { "Cell", "List Range Popup", "List Range Layout Popup" })
+            foreach (var name in new[] { "Cell", "List Range Popup", "List Range Layout Popup", "Visual Basic", "Protection", "Forms", "Control Toolbox" })
                 m_bars.Add(new CommandBar(name, m_bars.Count + 1));
         }
         public bool DisableCustomize { get; set; }
@@ -82,6 +91,15 @@ namespace Microsoft.Office.Core
         public CommandBar this[object Index] =>
             Index is string s ? m_bars.First(b => string.Equals(b.Name, s, StringComparison.OrdinalIgnoreCase)) : m_bars[Convert.ToInt32(Index) - 1];
         public IEnumerator GetEnumerator() => m_bars.GetEnumerator();
+
+        private readonly Dictionary<int, CommandBarControl> m_controls = new Dictionary<int, CommandBarControl>();
+        /// <summary>The built-in command with the control id Id (the host holds every one of its commands).</summary>
+        public CommandBarControl FindControl(object Type = null, object Id = null)
+        {
+            int id = Convert.ToInt32(Id);
+            if (!m_controls.TryGetValue(id, out var c)) m_controls[id] = c = new CommandBarControl(id);
+            return c;
+        }
     }
 
     /// <summary>One loaded add-in: Object is what the add-in hands out through AddInInst.Object in OnConnection.</summary>

@@ -1,0 +1,314 @@
+Imports Microsoft.Office.Interop.Excel
+
+''' <summary>
+''' IOperator on Excel: the add-in's operator on the host (m_oXl), which ConnectBase creates and holds with its events,
+''' the facade and the case book call late-bound as g_oOperator, and ObtaTor's events reach through AppState. Written
+''' from its callers: the ribbon's state (CustomUIState's commands), the host's settings while signed in, its workbooks.
+''' </summary>
+Public Class xlOperator
+    ''' <summary>The host pasted values only (the add-in's paste menu).</summary>
+    Public Event OnPasteVOnly()
+    ''' <summary>The session ended (logout): ConnectBase restores the host and drops the facade.</summary>
+    Public Event afterLogout()
+    ''' <summary>A command of the add-in's own menus (by its id in CustomUIState).</summary>
+    Public Event ButtonClick(ByVal Id As String)
+
+    Private m_bLogined As Boolean
+    Private m_bPasteVOnly As Boolean
+    ''' <summary>The host's settings before the login (SetAppAttr keeps them, RestoreAppAttr puts them back).</summary>
+    Private m_bOldFormulaBar As Boolean = True
+    Private m_oOldStatusBar As Object = False
+    Private m_bAttrSaved As Boolean
+    Private ReadOnly m_oAddIns As New Dictionary(Of String, Workbook)(StringComparer.OrdinalIgnoreCase)
+
+    Public Sub New()
+        AppState.XlOperator = Me
+    End Sub
+
+#Region "The ribbon"
+    ''' <summary>The menus before the login: only the login, help and about commands show.</summary>
+    Public Sub initMenu()
+        LoginMenuStateChanged(False, True, False, False, "", "", "")
+    End Sub
+
+    ''' <summary>The add-in's menus go with it.</summary>
+    Public Sub deleteMenu()
+        m_bLogined = False
+        RibbonController.InvalidateControlById("")
+    End Sub
+
+    ''' <summary>
+    ''' The menus after the login changed: each command of CustomUIState shows when signed in (design commands, under
+    ''' TopMenu_3's bar, only for a designer), the login command when not; the recent templates (tmpLists, "rtId=name,…")
+    ''' fill TopMenu_2 (new case) and the shortcuts' menu, the designed ones (caseLists) TopMenu_3 (open template).
+    ''' </summary>
+    Public Sub LoginMenuStateChanged(ByVal tabVisible As Boolean, ByVal security As Boolean, ByVal logined As Boolean,
+                                     ByVal isDesigner As Boolean, ByVal tmpLists As String, ByVal caseLists As String,
+                                     ByVal shortCutLists As String)
+        m_bLogined = logined
+        CustomUIState.Security = security
+        For Each node As Xml.XmlElement In CustomUIState.getNode("Bar_0").OwnerDocument.SelectNodes("//*[@onAction]")
+            Dim action As String = node.GetAttribute("onAction")
+            Dim show As Boolean
+            Select Case action
+                Case "login_Click" : show = Not logined
+                Case "Help_Click", "About_Click" : show = True
+                Case Else : show = logined AndAlso tabVisible AndAlso (isDesigner OrElse node.GetAttribute("design") <> "1")
+            End Select
+            node.SetAttribute("Visible", CStr(show))
+        Next
+        FillList(CESEnum_TopMenu.Reports, "newCase_Click", tmpLists, logined)
+        FillList(CESEnum_TopMenu.Design, "openTmp_Click", If(isDesigner, caseLists, ""), logined)
+        RibbonMenuRefresher.RefreshTopMenu()
+    End Sub
+
+    ''' <summary>A dynamic menu's items, one per "rtId=name" of list.</summary>
+    Private Sub FillList(ByVal topMenu As CESEnum_TopMenu, ByVal action As String, ByVal list As String, ByVal logined As Boolean)
+        Dim menu As Xml.XmlElement = CustomUIState.getDynamicMenuNode(topMenu)
+        If menu Is Nothing Then Exit Sub
+        menu.RemoveAll()
+        menu.SetAttribute("id", "TopMenu_" & CInt(topMenu))
+        If Not logined OrElse String.IsNullOrEmpty(list) Then Exit Sub
+        Dim i As Integer = 0
+        For Each item As String In list.Split(","c)
+            Dim kv() As String = item.Split("="c)
+            If kv(0) = "" Then Continue For
+            i += 1
+            Dim b As Xml.XmlElement = menu.OwnerDocument.CreateElement("button")
+            b.SetAttribute("id", "TopMenu_" & CInt(topMenu) & "_" & i)
+            b.SetAttribute("rtId", kv(0))
+            b.SetAttribute("Label", If(kv.Length > 1, kv(1), kv(0)))
+            b.SetAttribute("onAction", action)
+            b.SetAttribute("Visible", "True")
+            menu.AppendChild(b)
+        Next
+    End Sub
+
+    ''' <summary>A command of the add-in's menus was pressed.</summary>
+    Public Sub Click(ByVal id As String)
+        RaiseEvent ButtonClick(id)
+    End Sub
+
+    Public Sub InvalidateAll()
+        RibbonController.InvalidateControlById("")
+    End Sub
+
+    ''' <summary>A command's visibility in the ribbon's state, by its MenuPara.</summary>
+    Public Sub CustomUIMenuState(ByVal id As CESEnum_MenuPara, ByVal visible As Boolean)
+        For Each node As Xml.XmlElement In CustomUIState.getNode("Bar_0").OwnerDocument.SelectNodes("//*[@MenuPara='" & CInt(id) & "']")
+            node.SetAttribute("Visible", CStr(visible))
+            RibbonController.InvalidateElement(node)
+        Next
+    End Sub
+
+    Public Sub FldMnuEnableSet(ByVal id As CESEnum_MenuPara, Optional ByVal enabled As Boolean = False)
+        CustomUIMenuState(id, enabled)
+    End Sub
+
+    Public Sub SetMenu(ByVal id As CESEnum_MenuPara, ByVal enabled As Boolean)
+        CustomUIMenuState(id, enabled)
+    End Sub
+
+    Public Sub DealMenu(ByVal id As CESEnum_MenuPara, ByVal enabled As Boolean)
+        CustomUIMenuState(id, enabled)
+    End Sub
+#End Region
+
+#Region "The session"
+    ''' <summary>Ends the session: the menus go back to the login's, and ConnectBase hears afterLogout.</summary>
+    Public Function logout() As Boolean
+        initMenu()
+        RaiseEvent afterLogout()
+        Return True
+    End Function
+
+    ''' <summary>The desktop client left: the session ends.</summary>
+    Public Function ClientUserLeave() As Boolean
+        Return logout()
+    End Function
+
+    ''' <summary>The host's settings while signed in: Enter moves the selection, the status bar, the formula bar.</summary>
+    Public Sub SetAppAttr(ByVal moveDirect As Boolean, ByVal statusBar As Boolean, ByVal showEditBox As Boolean)
+        If Not m_bAttrSaved Then
+            m_bOldFormulaBar = m_oXl.DisplayFormulaBar
+            m_oOldStatusBar = m_oXl.StatusBar
+            m_bAttrSaved = True
+        End If
+        m_oXl.DisplayFormulaBar = showEditBox
+        If Not statusBar Then m_oXl.StatusBar = False
+    End Sub
+
+    Public Sub RestoreAppAttr()
+        If Not m_bAttrSaved Then Exit Sub
+        m_oXl.DisplayFormulaBar = m_bOldFormulaBar
+        m_oXl.StatusBar = m_oOldStatusBar
+        m_bAttrSaved = False
+    End Sub
+
+    ''' <summary>The add-in's function library (name.ext beside the add-in) opens with the session and closes after it.</summary>
+    Public Sub AddInAdd(ByVal name As String, ByVal ext As String)
+        Dim path As String = IO.Path.Combine(My.Application.Info.DirectoryPath, name & "." & ext)
+        If m_oAddIns.ContainsKey(name) OrElse Not IO.File.Exists(path) Then Exit Sub
+        m_oAddIns(name) = m_oXl.Workbooks.Open(path)
+    End Sub
+
+    Public Sub AddinRemove(ByVal name As String, ByVal ext As String)
+        If Not m_oAddIns.ContainsKey(name) Then Exit Sub
+        m_oAddIns(name).Close(False)
+        m_oAddIns.Remove(name)
+    End Sub
+#End Region
+
+#Region "The host"
+    ''' <summary>A cell is being edited (the host's edit mode): the stand-in host has none while a command runs.</summary>
+    Public Function InEditMode() As Boolean
+        Return Not m_oXl.Interactive
+    End Function
+
+    ''' <summary>Before a command: the host leaves its edit mode (invokeProc: the command then runs at once).</summary>
+    Public Sub ProcInEditMode(ByVal invokeProc As Boolean)
+        If invokeProc Then m_oXl.Interactive = True
+    End Sub
+
+    ''' <summary>The host's events are passed over while the add-in changes the books itself.</summary>
+    Public ReadOnly Property IsPassEvent As Boolean
+        Get
+            Return Not m_oXl.EnableEvents
+        End Get
+    End Property
+
+    Public Function MyHwnd() As Integer
+        Return m_oXl.Hwnd
+    End Function
+
+    Public ReadOnly Property ActiveWorkbookName As String
+        Get
+            Return If(m_oXl.ActiveWorkbook Is Nothing, "", m_oXl.ActiveWorkbook.Name)
+        End Get
+    End Property
+
+    ''' <summary>The selection's address ("$1:$1048576" for whole columns' rows).</summary>
+    Public ReadOnly Property selection As String
+        Get
+            Dim r As Range = TryCast(m_oXl.Selection, Range)
+            Return If(r Is Nothing, "", r.Address)
+        End Get
+    End Property
+
+    ''' <summary>The selection's sheet, rows and columns.</summary>
+    Public Sub activeSelection(ByRef sheetId As Integer, ByRef r1 As Integer, ByRef c1 As Integer, ByRef r2 As Integer, ByRef c2 As Integer)
+        Dim r As Range = TryCast(m_oXl.Selection, Range)
+        If r Is Nothing Then Exit Sub
+        sheetId = CType(m_oXl.ActiveSheet, Worksheet).Index
+        r1 = r.Row : c1 = r.Column
+        r2 = r1 + r.Rows.Count - 1 : c2 = c1 + r.Columns.Count - 1
+    End Sub
+
+    Public Function GetScreenUpdating(ByVal value As Boolean) As Boolean
+        GetScreenUpdating = m_oXl.ScreenUpdating
+        m_oXl.ScreenUpdating = value
+    End Function
+
+    Public Function EnableEvent(ByVal enabled As Boolean) As Boolean
+        EnableEvent = m_oXl.EnableEvents
+        m_oXl.EnableEvents = enabled
+    End Function
+
+    Public Function DisplayAlerts(ByVal enabled As Boolean) As Boolean
+        DisplayAlerts = m_oXl.DisplayAlerts
+        m_oXl.DisplayAlerts = enabled
+    End Function
+
+    ''' <summary>The host takes input again (enable) or not; the old state is returned.</summary>
+    Public Function EnableExcel(ByVal enable As Boolean) As Boolean
+        EnableExcel = m_oXl.Interactive
+        m_oXl.Interactive = enable
+    End Function
+
+    ''' <summary>The stand-in host's printer takes every paper size.</summary>
+    Public Function IsSupportPaperSize(ByVal paperNo As Integer) As Boolean
+        Return paperNo > 0
+    End Function
+
+    ''' <summary>The active sheet's page setup from the print dialog's choices.</summary>
+    Public Sub refreshExcelPageSetup(ByVal orientation As String, ByVal margin As String, ByVal blackAndWhite As String, ByVal paperSize As String)
+        Dim sh As Worksheet = TryCast(m_oXl.ActiveSheet, Worksheet)
+        If sh Is Nothing Then Exit Sub
+        With sh.PageSetup
+            If IsNumeric(orientation) Then .Orientation = CInt(orientation)
+            If blackAndWhite <> "" Then .BlackAndWhite = CBool(blackAndWhite)
+            If IsNumeric(paperSize) Then .PaperSize = CInt(paperSize)
+        End With
+    End Sub
+
+    ''' <summary>Opens a document in the program the system gives it.</summary>
+    Public Sub shellDoc(ByVal path As String)
+        Process.Start(path)
+    End Sub
+
+    ''' <summary>Prints the book fileName (opened for it when not open).</summary>
+    Public Sub PrintBook2(ByVal fileName As String)
+        Dim wb As Workbook = m_oXl.Workbooks.Open(fileName)
+        wb.PrintOut()
+    End Sub
+
+    ''' <summary>Closes the active book (fileName: that book), saved unless noSave.</summary>
+    Public Sub CloseBook(Optional ByVal noSave As Boolean = True, Optional ByRef closed As Boolean = False, Optional ByVal fileName As String = "")
+        Dim wb As Workbook = If(fileName = "", m_oXl.ActiveWorkbook, FindBook(fileName))
+        If wb Is Nothing Then Exit Sub
+        g_bPassClose = True
+        Try
+            wb.Close(Not noSave)
+            closed = True
+        Finally
+            g_bPassClose = False
+        End Try
+    End Sub
+
+    Private Function FindBook(ByVal fileName As String) As Workbook
+        For Each wb As Workbook In m_oXl.Workbooks
+            If String.Equals(wb.FullName, fileName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(wb.Name, fileName, StringComparison.OrdinalIgnoreCase) Then Return wb
+        Next
+        Return Nothing
+    End Function
+
+    Public Function IsOpend(ByVal fileName As String) As Boolean
+        Return FindBook(fileName) IsNot Nothing
+    End Function
+
+    ''' <summary>The add-in's paste: values only when the active book asks it (bookProp), else the host's own.</summary>
+    Public Sub onClickPaste(ByVal control As Object, ByRef cancelDefault As Boolean)
+        If m_bPasteVOnly Then
+            cancelDefault = True
+            RaiseEvent OnPasteVOnly()
+        End If
+    End Sub
+
+    ''' <summary>The active book's kind and its paste rules.</summary>
+    Public Sub bookProp(ByVal bk As CESEnum_BookType, ByVal paste As Boolean, ByVal pasteVOnly As Boolean, ByVal tmpPropLockFormula As Boolean, ByVal pasteKeepFormula As Boolean)
+        CustomUIState.BookType = bk
+        CustomUIState.NotCaseBook = (bk <> CESEnum_BookType.BkCase)
+        m_bPasteVOnly = pasteVOnly
+    End Sub
+#End Region
+
+#Region "Cells"
+    Private Function Sheet(ByVal sheetId As Integer) As Worksheet
+        Return CType(m_oXl.ActiveWorkbook.Worksheets(sheetId), Worksheet)
+    End Function
+
+    Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) As Object
+        Return CType(Sheet(sheetId).Cells(r1, c1), Range).Value2
+    End Function
+
+    Public Sub setValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal value As Object)
+        CType(Sheet(sheetId).Cells(r1, c1), Range).Value2 = value
+    End Sub
+
+    Public ReadOnly Property activeSheetId As Integer
+        Get
+            Return CType(m_oXl.ActiveSheet, Worksheet).Index
+        End Get
+    End Property
+#End Region
+End Class

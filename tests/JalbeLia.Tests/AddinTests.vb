@@ -1,0 +1,134 @@
+Imports ES_Tests
+Imports JalbeLia
+Imports Microsoft.Office.Core
+Imports Newtonsoft.Json
+Imports Xunit
+Imports Excel = Microsoft.Office.Interop.Excel
+
+''' <summary>
+''' The add-in as its host starts it: registered under Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect, loaded by
+''' a new Excel (the stand-in), its ribbon built by its own code; the login refused by the licence through the desktop
+''' client ES2012; behind the check, the session that outerLogin builds from what a signed-in client hands over.
+''' </summary>
+<Collection("ES database")>
+Public Class AddinTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>A new host with the add-in registered to load at start (LoadBehavior 3).</summary>
+    Friend Shared Function StartHost(ByRef addIn As COMAddIn) As Excel.Application
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
+            k.SetValue("LoadBehavior", 3)
+        End Using
+        Dim xl As Excel.Application = CType(CreateObject("Excel.Application"), Excel.Application)
+        addIn = xl.COMAddIns.Item("JalbeLia.Connect")
+        Return xl
+    End Function
+
+    ''' <summary>The desktop client after a sign-in past the check: the session it hands to outerLogin (InitParams) and the
+    ''' events object the facade calls back.</summary>
+    Public Class SignedInClient
+        Public ReadOnly Calls As New List(Of String)
+        Public ExcelOpt As Object
+        Public Property InitParams As String
+
+        Public Sub New(conn As CESTypeConnState)
+            InitParams = JsonConvert.SerializeObject(New With {.conn = conn, .appPath = AppDomain.CurrentDomain.BaseDirectory,
+                                                              .cmdxml = "", .scax = "", .xlformat = 0, .xlhost = 1})
+        End Sub
+
+        Public Sub SetExcelOpt(opt As Object)
+            ExcelOpt = opt
+        End Sub
+
+        Public Sub ShowRules(rtId As String, rtName As String)
+            Calls.Add("ShowRules " & rtId)
+        End Sub
+    End Class
+
+    Private Shared Function Visible(connect As Connect, id As String) As Boolean
+        Return connect.getVisible(New RibbonControl(id, "", Nothing))
+    End Function
+
+    Friend Function SignIn(connect As Connect, ByRef st As CESTypeConnState) As SignedInClient
+        Dim u = db.NewUser("pw1")
+        st = db.As(u)
+        Dim client As Object = New SignedInClient(st)
+        Assert.True(connect.outerLogin(client))
+        Return CType(client, SignedInClient)
+    End Function
+
+    <Fact>
+    Public Sub TheHostLoadsTheAddinAndItsRibbonShowsOnlyTheLogin()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Assert.Empty(xl.StartupErrors)
+        Dim connect = Assert.IsType(Of Connect)(addIn.Instance)
+        Assert.Same(connect, addIn.Object)
+        Assert.Contains("Menu_10", addIn.CustomUI)
+        Assert.True(Visible(connect, "Menu_1"))
+        Assert.False(Visible(connect, "Menu_10"))
+    End Sub
+
+    ''' <summary>The login starts the desktop client with the sign-in, whose licence check refuses: it calls nothing back,
+    ''' so the add-in stays signed out.</summary>
+    <Fact>
+    Public Sub TheLoginIsRefusedByTheLicence()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim connect = CType(addIn.Instance, Connect)
+        Dim u = db.NewUser("pw1")
+        Dim before = Clients()
+        Assert.True(connect.Login("127.0.0.1", 7777, EsDatabase.AppDb, u.Login, "pw1"))
+        Dim started = Clients().Except(before).ToList()
+        Assert.NotEmpty(started)
+        For Each p In started
+            Assert.True(p.WaitForExit(120000))
+        Next
+        Assert.False(connect.checkUserLogin("127.0.0.1", 7777, EsDatabase.AppDb, u.Login))
+        Assert.True(Visible(connect, "Menu_1"))
+    End Sub
+
+    ''' <summary>The running desktop clients (ES2012.exe, under Mono).</summary>
+    Private Shared Function Clients() As List(Of Process)
+        Dim found As New List(Of Process)
+        For Each procDir As String In IO.Directory.GetDirectories("/proc")
+            Dim cmd As String
+            Try
+                cmd = IO.File.ReadAllText(IO.Path.Combine(procDir, "cmdline"))
+            Catch
+                Continue For
+            End Try
+            If cmd.Contains("ES2012.exe") Then
+                Try
+                    found.Add(Process.GetProcessById(CInt(IO.Path.GetFileName(procDir))))
+                Catch
+                End Try
+            End If
+        Next
+        Return found
+    End Function
+
+    ''' <summary>Behind the check: outerLogin builds the session (the facade, its operator), the ribbon shows the case
+    ''' commands, and a command pressed on the ribbon reaches the add-in's operator (which leaves the host's edit mode).</summary>
+    <Fact>
+    Public Sub AfterTheSignInTheRibbonsCommandsReachTheOperator()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim connect = CType(addIn.Instance, Connect)
+        Dim st As CESTypeConnState
+        Dim client = SignIn(connect, st)
+
+        Assert.True(connect.checkUserLogin("127.0.0.1", st.port, st.db, st.loginInfo.userLogin))
+        Assert.IsType(Of JalbeLiaOperator)(client.ExcelOpt)
+        Assert.False(Visible(connect, "Menu_1"))
+        Assert.True(Visible(connect, "Menu_10"))
+
+        xl.Interactive = False
+        addIn.Press("Menu_13")
+        Assert.True(xl.Interactive)
+    End Sub
+End Class
