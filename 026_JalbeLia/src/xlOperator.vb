@@ -165,6 +165,11 @@ Public Class xlOperator
         Return Not m_oXl.Interactive
     End Function
 
+    ''' <summary>A cell is being edited (the facade then sends the host Esc).</summary>
+    Public Function IsUserNormal() As Boolean
+        Return InEditMode()
+    End Function
+
     ''' <summary>Before a command: the host leaves its edit mode (invokeProc: the command then runs at once).</summary>
     Public Sub ProcInEditMode(ByVal invokeProc As Boolean)
         If invokeProc Then m_oXl.Interactive = True
@@ -176,6 +181,19 @@ Public Class xlOperator
             Return Not m_oXl.EnableEvents
         End Get
     End Property
+
+    ''' <summary>The host's version, its window and the window a book opened in (AppInstance reads them).</summary>
+    Public Function OATOGetVersion() As Integer
+        Return CInt(Val(m_oXl.Version))
+    End Function
+
+    Public Function OATOGetHwnd() As Integer
+        Return m_oXl.Hwnd
+    End Function
+
+    Public Function OATOGetHwndAtOpening() As Integer
+        Return m_oXl.Hwnd
+    End Function
 
     Public Function MyHwnd() As Integer
         Return m_oXl.Hwnd
@@ -209,6 +227,48 @@ Public Class xlOperator
         m_oXl.ScreenUpdating = value
     End Function
 
+    ''' <summary>Screen updating back to value: the counterpart of GetScreenUpdating, as the facade pairs them.</summary>
+    Public Sub SetSheetsNoGridLines(ByVal value As Boolean)
+        m_oXl.ScreenUpdating = value
+    End Sub
+
+    Public Function GetDisplayAlert(ByVal value As Boolean) As Boolean
+        GetDisplayAlert = m_oXl.DisplayAlerts
+        m_oXl.DisplayAlerts = value
+    End Function
+
+    Public Sub DispAlert(ByVal value As Boolean)
+        m_oXl.DisplayAlerts = value
+    End Sub
+
+    ''' <summary>Automatic calculation (True) or manual; GetPerfZero returns whether it was automatic.</summary>
+    Public Function GetPerfZero(ByVal automatic As Boolean) As Boolean
+        GetPerfZero = (m_oXl.Calculation = XlCalculationAutomatic)
+        PerfZero(automatic)
+    End Function
+
+    Public Sub PerfZero(ByVal automatic As Boolean)
+        m_oXl.Calculation = If(automatic, XlCalculationAutomatic, XlCalculationManual)
+    End Sub
+
+    Private Const XlCalculationAutomatic As Integer = -4105
+    Private Const XlCalculationManual As Integer = -4135
+
+    ''' <summary>The active book is shown for viewing only (the user may not change it); GetWbViewOnly returns the old
+    ''' state and sets the new.</summary>
+    Public Function GetWbViewOnly(ByVal value As Boolean) As Boolean
+        Dim name As String = ActiveWorkbookName
+        GetWbViewOnly = m_oViewOnly.Contains(name)
+        SetWbViewOnly(value)
+    End Function
+
+    Public Sub SetWbViewOnly(ByVal value As Boolean)
+        Dim name As String = ActiveWorkbookName
+        If value Then m_oViewOnly.Add(name) Else m_oViewOnly.Remove(name)
+    End Sub
+
+    Private ReadOnly m_oViewOnly As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
     Public Function EnableEvent(ByVal enabled As Boolean) As Boolean
         EnableEvent = m_oXl.EnableEvents
         m_oXl.EnableEvents = enabled
@@ -223,6 +283,20 @@ Public Class xlOperator
     Public Function EnableExcel(ByVal enable As Boolean) As Boolean
         EnableExcel = m_oXl.Interactive
         m_oXl.Interactive = enable
+    End Function
+
+    ''' <summary>The host's caption (the open case's file name).</summary>
+    Public Function GetXlCmdText() As String
+        Return CStr(m_oXl.Caption)
+    End Function
+
+    Public Sub SetXlCmdText(ByVal text As String)
+        m_oXl.Caption = text
+    End Sub
+
+    ''' <summary>A rich-text box of WPS has the focus: the host here is Excel, which has none.</summary>
+    Public Function IsWPSRichtextFocus() As Boolean
+        Return False
     End Function
 
     ''' <summary>The stand-in host's printer takes every paper size.</summary>

@@ -47,6 +47,14 @@ Public Class AddinTests
         Public Sub ShowRules(rtId As String, rtName As String)
             Calls.Add("ShowRules " & rtId)
         End Sub
+
+        Public Sub m_SelectionChange(n As Integer)
+            Calls.Add("SelectionChange")
+        End Sub
+
+        Public Sub Active(hwnd As Integer)
+            Calls.Add("Active")
+        End Sub
     End Class
 
     Private Shared Function Visible(connect As Connect, id As String) As Boolean
@@ -130,5 +138,46 @@ Public Class AddinTests
         xl.Interactive = False
         addIn.Press("Menu_13")
         Assert.True(xl.Interactive)
+    End Sub
+
+    ''' <summary>055's launcher opens a work item: it starts the host, which loads the add-in, has the add-in log in
+    ''' (its client, refused by the licence, calls nothing back; the test signs in behind the check as the client would),
+    ''' waits for the session and hands the work item to the add-in, whose facade opens its case through the core. The
+    ''' case is unknown here (a case is made by cESM's hidden case tables), so the core's case read answers 53111 and the
+    ''' facade shows that error.</summary>
+    <Fact>
+    Public Sub TheLauncherOpensAWorkItemInTheLoggedInAddin()
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
+            k.SetValue("LoadBehavior", 3)
+        End Using
+        Dim u = db.NewUser("pw1")
+        Dim st = db.As(u)
+        Dim hostField = GetType(ESClientAuto.Connect).Assembly.GetType("ESClientAuto.AppInstance").GetField("m_oApp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim client As Object = New SignedInClient(st)
+        Dim signIn As New Threading.Thread(
+            Sub()
+                Dim xl As Excel.Application = Nothing
+                While xl Is Nothing
+                    Threading.Thread.Sleep(50)
+                    xl = CType(hostField.GetValue(Nothing), Excel.Application)
+                End While
+                CType(xl.COMAddIns.Item("JalbeLia.Connect").Object, Connect).outerLogin(client)
+            End Sub)
+        signIn.Start()
+        Dim shown As New List(Of String)
+        Dim t As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler t.Tick,
+            Sub()
+                For Each f In Windows.Forms.Application.OpenForms.OfType(Of VeltaVia.frmPub_EchoError)().ToArray()
+                    shown.Add(String.Join(" ", f.Controls.Cast(Of Windows.Forms.Control).Select(Function(c) c.Text)))
+                    f.Close()
+                Next
+            End Sub
+        t.Start()
+        Dim launcher As ESClientAuto.IConnect = New ESClientAuto.Connect()
+        launcher.DealWi("127.0.0.1", st.port, st.db, u.Login, "pw1", "RC" & db.Unique("c"), "1")
+        t.Dispose()
+        Assert.True(signIn.Join(1000))
+        Assert.Contains(shown, Function(s) s.Contains("53111"))
     End Sub
 End Class
