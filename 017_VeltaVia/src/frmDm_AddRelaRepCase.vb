@@ -207,7 +207,7 @@ Public Class frmDm_AddRelaRepCase
                     EchoMsg(ErrorControl.GetErrMsg(LoadResString(6053), "案件"))
                     Exit Sub
                 Else
-                    EchoMsg(ErrorControl.GetErrMsg(LoadResString(6055), "案件"), , LoadResString(6056))
+                    EchoMsg(ErrorControl.GetErrMsg(LoadResString(6055), "案件"), LoadResString(6056))
                     Exit Sub
                 End If
             End If

@@ -24,7 +24,7 @@ Public Class ErrorControl
 
     Public Shared Function EchoError(hwnd As Integer, errNumber As Integer, Optional errDesc As String = "", Optional errSource As String = "", Optional notLogout As Boolean = True, Optional isTopMost As Boolean = False) As Boolean
         ' Clears any waiting state before a dialog can be shown.
-        ObtaTor.CesControl.EndWaiting()
+        CesControl.EndWaiting()
         Dim result As Boolean
         Dim frm As frmPub_EchoError
         Dim num As Integer
