@@ -21,8 +21,9 @@ Partial Public Class CveltaVia
     ''' <summary>The host's thread's context, set by the add-in after the login; Invoke posts to it.</summary>
     Public Property SyncContext As SynchronizationContext
 
-    ''' <summary>Starts the facade on the signed-in user's connection: the session manager, the user and the rights, the
-    ''' host's kind and file format, the login's command XML and the add-in's operator (g_oOperator).</summary>
+    ''' <summary>Starts the facade on the signed-in user's connection: the session manager, the user, the global rights and
+    ''' the home's settings, the host's kind and file format, the login's command XML and the add-in's operator
+    ''' (g_oOperator).</summary>
     Public Sub Init(ByVal conn As CESTypeConnState, ByVal cmdXml As String, ByVal scax As String, ByVal xlHost As Integer,
                     ByVal xlFormat As Integer, ByVal appPath As String, ByVal useDpi As Boolean, ByVal fDpi As Single,
                     ByVal oOperator As Object)
@@ -38,6 +39,12 @@ Partial Public Class CveltaVia
         repo.Connect(conn, "", "")
         goUser = repo.GetUserAuth(conn.loginInfo.userId)
         If goUser IsNot Nothing Then goUser.RecentFillTmps = repo.GetRecentNewCase(conn.loginInfo.userId, 10)
+        Dim safe As New ESGlobalSafeRepo()
+        safe.Connect(conn, "", "")
+        g_oAclRule = safe.GetAclRule()
+        Dim home As New ESHomeRepo()
+        home.Connect(conn, "", "")
+        g_oHome = home.GetOne(True, True)
     End Sub
 
     ''' <summary>Runs callback with state on the host's thread (SyncContext when the add-in set it), waiting or not.</summary>

@@ -459,6 +459,12 @@ Friend Class ConnectBase
             , Param.ES2011useDpi _
             , Param.ES2011fDpi _
             , m_oOperator)
+        ' The session as the add-in's operator and ObtaTor's events read it (AppState).
+        AppState.XlMain = g_oXlMain
+        AppState.ConnState = g_newConnState
+        AppState.SessionManager = g_oEMnew
+        AppState.CurrentUser = goUser
+        AppState.AclRule = g_oAclRule
         esclient11OperatorObj.SetExcelOpt(m_oJalbeLiaOperator)
 
         System.Windows.Forms.Application.EnableVisualStyles()
@@ -1079,6 +1085,7 @@ Friend Class ConnectBase
     ''' </summary>
     Private Sub m_oOperator_afterLogout() Handles m_oOperator.afterLogout
         g_oXlMain = Nothing
+        AppState.XlMain = Nothing
         _bLogined = False
         m_oOperator.RestoreAppAttr()
         m_oOperator.AddinRemove("ESFunc10", "xla")
