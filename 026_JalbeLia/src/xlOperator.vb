@@ -371,17 +371,179 @@ Public Class xlOperator
         Return CType(m_oXl.ActiveWorkbook.Worksheets(sheetId), Worksheet)
     End Function
 
+    Private Function Cell(ByVal sheetId As Integer, ByVal r As Integer, ByVal c As Integer) As Range
+        Return CType(Sheet(sheetId).Cells(r, c), Range)
+    End Function
+
+    Private Function Rng(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer) As Range
+        Return Sheet(sheetId).Range(Cell(sheetId, r1, c1), Cell(sheetId, r2, c2))
+    End Function
+
     Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) As Object
-        Return CType(Sheet(sheetId).Cells(r1, c1), Range).Value2
+        Return Cell(sheetId, r1, c1).Value2
+    End Function
+
+    Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer) As Object
+        Return Rng(sheetId, r1, c1, r2, c2).Value2
     End Function
 
     Public Sub setValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal value As Object)
-        CType(Sheet(sheetId).Cells(r1, c1), Range).Value2 = value
+        Cell(sheetId, r1, c1).Value2 = value
+    End Sub
+
+    ''' <summary>A value into a cell: as a formula when setFormula, then locked (doLock, or nullLock and empty) or unlocked.</summary>
+    Public Sub setRngVal_1(ByVal va As Object, ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal bt As Integer,
+                           Optional ByVal CacheVOnFormuCell As Boolean = False, Optional ByVal setFormula As Boolean = False,
+                           Optional ByVal doLock As Boolean = False, Optional ByVal nullLock As Boolean = False, Optional ByVal unLock As Boolean = False)
+        Dim c As Range = Cell(sheetId, r1, c1)
+        If setFormula Then c.Formula = va Else c.Value2 = va
+        If doLock OrElse (nullLock AndAlso (va Is Nothing OrElse CStr(va) = "")) Then
+            c.Locked = True
+        ElseIf unLock Then
+            c.Locked = False
+        End If
+    End Sub
+
+    ''' <summary>Empties the cells (valChanged: some held a value), unlocking them when unlockRng.</summary>
+    Public Sub ClearRngVal(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal r2 As Integer, ByVal c1 As Integer, ByVal c2 As Integer,
+                           Optional ByVal unlockRng As Boolean = False, Optional ByVal isSingleCell As Boolean = False, Optional ByVal clearPic As Boolean = False,
+                           Optional ByRef picNames As String = "", Optional ByVal withLink As Boolean = False,
+                           Optional ByRef valChanged As Boolean = False, Optional ByVal clearVal As Boolean = False)
+        For r As Integer = r1 To r2
+            For c As Integer = c1 To c2
+                If Not String.IsNullOrEmpty(CStr(Cell(sheetId, r, c).Value2)) Then valChanged = True
+            Next
+        Next
+        Dim x As Range = Rng(sheetId, r1, c1, r2, c2)
+        x.ClearContents()
+        If unlockRng Then x.Locked = False
+    End Sub
+
+    Public Sub SetRngLocked(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal r2 As Integer, ByVal c1 As Integer, ByVal c2 As Integer,
+                            ByVal locked As Boolean, ByVal isSingleCell As Boolean, Optional ByVal setPromptStyleType As Integer = 0)
+        Rng(sheetId, r1, c1, r2, c2).Locked = locked
+    End Sub
+
+    Public Function GetCellLock(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) As Boolean
+        Return CBool(Cell(sheetId, r1, c1).Locked)
+    End Function
+
+    ''' <summary>A cell's value, and its shown text in txt.</summary>
+    Public Function GetCellVal(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, Optional ByRef txt As String = "") As Object
+        Dim c As Range = Cell(sheetId, r1, c1)
+        txt = CStr(c.Text)
+        Return c.Value2
+    End Function
+
+    Public Function CellHasFormula(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) As Boolean
+        Return CBool(Cell(sheetId, r1, c1).HasFormula)
+    End Function
+
+    ''' <summary>The rows and columns of an address of the active sheet ("B2:D5").</summary>
+    Public Sub rngBound(ByVal address As String, ByRef r1 As Integer, ByRef c1 As Integer, ByRef r2 As Integer, ByRef c2 As Integer)
+        Dim x As Range = CType(m_oXl.ActiveSheet, Worksheet).Range(address)
+        r1 = x.Row : c1 = x.Column
+        r2 = r1 + x.Rows.Count - 1 : c2 = c1 + x.Columns.Count - 1
+    End Sub
+
+    ''' <summary>Names the cells in the active book.</summary>
+    Public Sub setRngName(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer,
+                          ByVal name As String, Optional ByVal chgUsedRange As Boolean = False)
+        m_oXl.ActiveWorkbook.Names.Add(name, Rng(sheetId, r1, c1, r2, c2))
     End Sub
 
     Public ReadOnly Property activeSheetId As Integer
         Get
             Return CType(m_oXl.ActiveSheet, Worksheet).Index
+        End Get
+    End Property
+
+    Public ReadOnly Property activeRow As Integer
+        Get
+            Return m_oXl.ActiveCell.Row
+        End Get
+    End Property
+
+    Public ReadOnly Property activeColumn As Integer
+        Get
+            Return m_oXl.ActiveCell.Column
+        End Get
+    End Property
+
+    ''' <summary>The active cell's value.</summary>
+    Public Property value2 As Object
+        Get
+            Return m_oXl.ActiveCell.Value2
+        End Get
+        Set(value As Object)
+            m_oXl.ActiveCell.Value2 = value
+        End Set
+    End Property
+
+    Public ReadOnly Property sheetCount As Integer
+        Get
+            Return m_oXl.ActiveWorkbook.Worksheets.Count
+        End Get
+    End Property
+
+    ''' <summary>The number of the active book's sheet sheetName (0 when it has none).</summary>
+    Public Function GetSheetId(ByVal sheetName As String) As Integer
+        For Each sh As Worksheet In m_oXl.ActiveWorkbook.Worksheets
+            If String.Equals(sh.Name, sheetName, StringComparison.OrdinalIgnoreCase) Then Return sh.Index
+        Next
+        Return 0
+    End Function
+
+    ''' <summary>The active book was changed since it was saved.</summary>
+    Public Property changed As Boolean
+        Get
+            Return m_oXl.ActiveWorkbook IsNot Nothing AndAlso Not m_oXl.ActiveWorkbook.Saved
+        End Get
+        Set(value As Boolean)
+            m_oXl.ActiveWorkbook.Saved = Not value
+        End Set
+    End Property
+#End Region
+
+#Region "Books"
+    ''' <summary>Opens workDir's book fileName (fileName gets the book's name).</summary>
+    Public Function openBook(ByVal workDir As String, ByRef fileName As String, ByVal bkType As CESEnum_BookType) As Boolean
+        Dim wb As Workbook = m_oXl.Workbooks.Open(IO.Path.Combine(workDir, fileName))
+        fileName = wb.Name
+        Return True
+    End Function
+
+    ''' <summary>Saves the active book into workDir as fileName (its full name in fullName; the name it had in oldFileName).</summary>
+    Public Function saveBook(ByVal workDir As String, ByRef fullName As String, ByRef fileName As String, Optional ByRef oldFileName As String = "",
+                             Optional ByVal noBeforeSaveEvent As Boolean = False, Optional ByVal compatibleDownward As Integer = 0) As Boolean
+        Dim wb As Workbook = m_oXl.ActiveWorkbook
+        oldFileName = wb.Name
+        If fileName = "" Then fileName = wb.Name
+        fullName = IO.Path.Combine(workDir, fileName)
+        Dim events As Boolean = EnableEvent(Not noBeforeSaveEvent)
+        Try
+            wb.SaveAs(fullName)
+        Finally
+            m_oXl.EnableEvents = events
+        End Try
+        Return True
+    End Function
+
+    Public Function setActivateWorkBook(ByVal fileName As String) As Boolean
+        Dim wb As Workbook = FindBook(fileName)
+        If wb Is Nothing Then Return False
+        wb.Activate()
+        Return True
+    End Function
+
+    ''' <summary>Asks the user for a value (the facade's count of rows to insert …).</summary>
+    Public Function InputBoxEx(ByVal prompt As String, ByVal title As String, ByVal defaultValue As Object) As String
+        Return Interaction.InputBox(prompt, title, CStr(defaultValue))
+    End Function
+
+    Public ReadOnly Property IsEqualOrGreaterExcel2013 As Boolean
+        Get
+            Return OATOGetVersion() >= 15
         End Get
     End Property
 #End Region
