@@ -351,8 +351,9 @@ Partial Public Class CveltaVia
         SheetChange(sheetId, r1, c1, r2, c2, r1 = r2 AndAlso c1 = c2)
     End Sub
 
-    ''' <summary>Nothing of the facade's stays open beside a book that closes (fileName).</summary>
+    ''' <summary>The facade's window that stays open beside the books (its waiting message) goes when a book closes.</summary>
     Public Sub CloseNonModalWnd(ByVal fileName As String)
+        EndShowMsg()
     End Sub
 
     ''' <summary>The add-in's own context menu stands in the host's: the host's stays as it is.</summary>
@@ -446,14 +447,32 @@ Partial Public Class CveltaVia
         Next
     End Sub
 
-    ''' <summary>A form control's or a shape's macro (the desktop client hands it on): the command its name gives.</summary>
+    ''' <summary>A form control's or a shape's macro (the desktop client hands it on): the shape's click actions.</summary>
     Public Sub FormControlEvent(ByVal sheetId As Integer, ByVal shapeName As String)
         ShapeAction(sheetId, shapeName)
     End Sub
 
+    ''' <summary>The click actions that the active book's template gives the shape shapeName of sheet sheetId (its
+    ''' enabled actions, cTmpActionRepo), in their order: a new case of the target template, the book's close, a rule, the
+    ''' save, the print, an operation group.</summary>
     Public Sub ShapeAction(ByVal sheetId As Integer, ByVal shapeName As String)
-        Dim menuPara As CESEnum_MenuPara
-        If [Enum].TryParse(shapeName, True, menuPara) Then ButonClick(menuPara)
+        If m_oActBook Is Nothing Then Exit Sub
+        Dim repo As New cTmpActionRepo
+        repo.Connect(g_newConnState, "", "")
+        Dim acts As List(Of TmpAction) = repo.GetList(m_oActBook.RtId, True)
+        If acts Is Nothing Then Exit Sub
+        For Each act As TmpAction In acts
+            If act.ObjType <> CESEnum_TmpActObjType.Shape OrElse act.Trigger <> CESEnum_TmpActTrigger.Click Then Continue For
+            If act.ObjName <> shapeName AndAlso CStr(act.ObjId) <> shapeName Then Continue For
+            Select Case act.Type
+                Case CESEnum_TmpActType.NewCase : NewCase(act.Target, "", False)
+                Case CESEnum_TmpActType.Close : CloseBook(m_oActBook.FullName, False)
+                Case CESEnum_TmpActType.Rule : RuleCutApply(act.Target, "", "0")
+                Case CESEnum_TmpActType.Save : CaseSave_(False)
+                Case CESEnum_TmpActType.Print : CasePrint()
+                Case CESEnum_TmpActType.OpGrp : OpGrpApply(act.Target)
+            End Select
+        Next
     End Sub
 #End Region
 
