@@ -38,9 +38,9 @@ Public Class xlOperator
     End Sub
 
     ''' <summary>
-    ''' The menus after the login changed: each command of CustomUIState shows when signed in (design commands, under
-    ''' TopMenu_3's bar, only for a designer), the login command when not; the recent templates (tmpLists, "rtId=name,…")
-    ''' fill TopMenu_2 (new case) and the shortcuts' menu, the designed ones (caseLists) TopMenu_3 (open template).
+    ''' The menus after the login changed: each command of CustomUIState shows when signed in (one marked design="1" only
+    ''' for a designer), the login command when not; the recent templates (tmpLists, "ids|names" as the core lists them)
+    ''' fill TopMenu_2 (new case), the designed ones (caseLists) TopMenu_3 (open template).
     ''' </summary>
     Public Sub LoginMenuStateChanged(ByVal tabVisible As Boolean, ByVal security As Boolean, ByVal logined As Boolean,
                                      ByVal isDesigner As Boolean, ByVal tmpLists As String, ByVal caseLists As String,
@@ -62,22 +62,22 @@ Public Class xlOperator
         RibbonMenuRefresher.RefreshTopMenu()
     End Sub
 
-    ''' <summary>A dynamic menu's items, one per "rtId=name" of list.</summary>
+    ''' <summary>A dynamic menu's items, one per template of list ("id,id|name,name").</summary>
     Private Sub FillList(ByVal topMenu As CESEnum_TopMenu, ByVal action As String, ByVal list As String, ByVal logined As Boolean)
         Dim menu As Xml.XmlElement = CustomUIState.getDynamicMenuNode(topMenu)
         If menu Is Nothing Then Exit Sub
         menu.RemoveAll()
         menu.SetAttribute("id", "TopMenu_" & CInt(topMenu))
         If Not logined OrElse String.IsNullOrEmpty(list) Then Exit Sub
-        Dim i As Integer = 0
-        For Each item As String In list.Split(","c)
-            Dim kv() As String = item.Split("="c)
-            If kv(0) = "" Then Continue For
-            i += 1
+        Dim parts() As String = list.Split("|"c)
+        Dim ids() As String = parts(0).Split(","c)
+        Dim names() As String = If(parts.Length > 1, parts(1).Split(","c), ids)
+        For i As Integer = 0 To ids.Length - 1
+            If ids(i) = "" Then Continue For
             Dim b As Xml.XmlElement = menu.OwnerDocument.CreateElement("button")
-            b.SetAttribute("id", "TopMenu_" & CInt(topMenu) & "_" & i)
-            b.SetAttribute("rtId", kv(0))
-            b.SetAttribute("Label", If(kv.Length > 1, kv(1), kv(0)))
+            b.SetAttribute("id", "TopMenu_" & CInt(topMenu) & "_" & (i + 1))
+            b.SetAttribute("rtId", ids(i))
+            b.SetAttribute("Label", If(i < names.Length, names(i), ids(i)))
             b.SetAttribute("onAction", action)
             b.SetAttribute("Visible", "True")
             menu.AppendChild(b)
