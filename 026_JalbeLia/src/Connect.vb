@@ -49,6 +49,20 @@ Public Class Connect
         AppState.XlOperator.Click(control.Id)
     End Sub
 
+    ''' <summary>A dynamic menu's items: the recent templates to fill (TopMenu_2) or to open for design (TopMenu_3).</summary>
+    Public Function GetContent(control As IRibbonControl) As String
+        Return If(control.Id = "TopMenu_3", CustomUiBuilder.GetDesignMenuXml(), CustomUiBuilder.GetReportsMenuXml())
+    End Function
+
+    ''' <summary>An item of the dynamic menus, by the callback its node names: the operator's ButtonClick dispatches it.</summary>
+    Public Sub newCase_Click(control As IRibbonControl)
+        AppState.XlOperator.Click(control.Id)
+    End Sub
+
+    Public Sub openTmp_Click(control As IRibbonControl)
+        AppState.XlOperator.Click(control.Id)
+    End Sub
+
     ''' <summary>A command's node in the ribbon's state says whether it shows (as buttonClick reads it).</summary>
     Public Function getVisible(control As IRibbonControl) As Boolean
         Dim node As Xml.XmlElement = CustomUIState.getNode(control.Id.Replace("_Shape_", "_").Replace("_Picture_", "_"))
