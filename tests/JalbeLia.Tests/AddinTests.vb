@@ -180,4 +180,21 @@ Public Class AddinTests
         Assert.True(signIn.Join(1000))
         Assert.Contains(shown, Function(s) s.Contains("53111"))
     End Sub
+
+    ''' <summary>The client signs the user out through the add-in's operator: the session ends (another user's or a closed
+    ''' session's check fails) and the ribbon shows the login again.</summary>
+    <Fact>
+    Public Sub TheClientsLogoutEndsTheSession()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim connect = CType(addIn.Instance, Connect)
+        Dim st As CESTypeConnState
+        Dim client = SignIn(connect, st)
+        Assert.False(connect.checkUserLogin("127.0.0.1", st.port, st.db, "someone else"))
+
+        Assert.True(CType(client.ExcelOpt, JalbeLiaOperator).logout())
+        Assert.False(connect.checkUserLogin("127.0.0.1", st.port, st.db, st.loginInfo.userLogin))
+        Assert.True(Visible(connect, "Menu_1"))
+        Assert.False(Visible(connect, "Menu_10"))
+    End Sub
 End Class
