@@ -12,10 +12,16 @@ Imports Excel = Microsoft.Office.Interop.Excel
 ''' </summary>
 <Collection("ES database")>
 Public Class AddinTests
+    Implements IDisposable
     Private ReadOnly db As EsDatabase
 
     Public Sub New(db As EsDatabase)
         Me.db = db
+    End Sub
+
+    ''' <summary>Each test's registration goes with it, so no other program's host loads the add-in.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect", False)
     End Sub
 
     ''' <summary>A new host with the add-in registered to load at start (LoadBehavior 3).</summary>
