@@ -13,6 +13,8 @@ Namespace Global.ESEventProvider
         Public Const SPLIT_CHAR1 As String = "|"
         ''' <summary>The table id in SignString.ESMainValueExpTemplate.</summary>
         Public Const MainValue As String = "${_mv}"
+        ''' <summary>The work item's system column, named as its neighbours in the add-in's ModEnum.SysFldName (SYSRCID, SYSRN …).</summary>
+        Public Const SysWiID As String = "SYSWIID"
 
         ''' <summary>The local table of a table id, and the key as a parameter.</summary>
         Public NotInheritable Class SignString
