@@ -19,9 +19,10 @@ Public Class AddinTests
         Me.db = db
     End Sub
 
-    ''' <summary>Each test's registration goes with it, so no other program's host loads the add-in.</summary>
+    ''' <summary>Each test's registry keys go with it, so no other program's host loads the add-in.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect", False)
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\16.0\Excel\Add-in Manager", False)
     End Sub
 
     ''' <summary>A new host with the add-in registered to load at start (LoadBehavior 3).</summary>
@@ -202,5 +203,22 @@ Public Class AddinTests
         Assert.False(connect.checkUserLogin("127.0.0.1", st.port, st.db, st.loginInfo.userLogin))
         Assert.True(Visible(connect, "Menu_1"))
         Assert.False(Visible(connect, "Menu_10"))
+    End Sub
+
+    ''' <summary>At its start the add-in takes its function library's entries, under any folder, out of the host's add-in
+    ''' manager, and leaves the others.</summary>
+    <Fact>
+    Public Sub TheStartRemovesTheFunctionLibrarysOldEntries()
+        Const manager As String = "Software\Microsoft\Office\16.0\Excel\Add-in Manager"
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(manager)
+            k.SetValue("C:\Old\ESFunc10.xla", "")
+            k.SetValue("EsXlFunc.MyFunctions", "")
+            k.SetValue("C:\Other\Tool.xla", "")
+        End Using
+        Dim addIn As COMAddIn = Nothing
+        StartHost(addIn)
+        Using k = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(manager)
+            Assert.Equal({"C:\Other\Tool.xla"}, k.GetValueNames())
+        End Using
     End Sub
 End Class
