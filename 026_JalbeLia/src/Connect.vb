@@ -43,8 +43,24 @@ Public Class Connect
         RibbonController.SetRibbonUi(ribbonUI)
     End Sub
 
+    ''' <summary>A ribbon command goes to the add-in's operator, whose ButtonClick ConnectBase dispatches by the command's
+    ''' onAction in CustomUIState (the login, help, about, the dynamic menus, else buttonClick).</summary>
     Public Sub Button_Click(control As IRibbonControl)
-        m_oConnectBase.buttonClick(control.Id)
+        AppState.XlOperator.Click(control.Id)
+    End Sub
+
+    ''' <summary>A dynamic menu's items: the recent templates to fill (TopMenu_2) or to open for design (TopMenu_3).</summary>
+    Public Function GetContent(control As IRibbonControl) As String
+        Return If(control.Id = "TopMenu_3", CustomUiBuilder.GetDesignMenuXml(), CustomUiBuilder.GetReportsMenuXml())
+    End Function
+
+    ''' <summary>An item of the dynamic menus, by the callback its node names: the operator's ButtonClick dispatches it.</summary>
+    Public Sub newCase_Click(control As IRibbonControl)
+        AppState.XlOperator.Click(control.Id)
+    End Sub
+
+    Public Sub openTmp_Click(control As IRibbonControl)
+        AppState.XlOperator.Click(control.Id)
     End Sub
 
     ''' <summary>A command's node in the ribbon's state says whether it shows (as buttonClick reads it).</summary>
