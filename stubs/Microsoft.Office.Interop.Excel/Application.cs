@@ -118,10 +118,10 @@ namespace Microsoft.Office.Interop.Excel
             return r1 > r2 || c1 > c2 ? null : new Range(Arg1.Sheet, r1, c1, r2, c2);
         }
 
-        /// <summary>The host closes: add-ins are disconnected and the workbooks closed without saving.</summary>
         /// <summary>The host's help window; the stand-in host has no help content to show.</summary>
         public void Help(object HelpFile = null, object HelpContextID = null) { }
 
+        /// <summary>The host closes: add-ins are disconnected and the workbooks closed without saving.</summary>
         public void Quit()
         {
             COMAddIns.DisconnectAll();

@@ -3615,8 +3615,8 @@ create or replace view ES_v_Rtf_PropBind as
 select a.*, cast(null as varchar) as BindRtfName
 from ES_Rtf_PropBind a
 ;
--- ES_v_RtfStd: the code names no source for LinkRtName, StdName, StdType, DtName, RtId, RttId, RtfNo; NULL here.
--- ES_v_RtfStd: a field's standard with the standard's name, kind and table (ES_FillStd).
+-- ES_v_RtfStd: a field's standard with the standard's name, kind and table (ES_FillStd). The code names no source for
+-- LinkRtName, RtId, RttId, RtfNo; NULL here.
 create or replace view ES_v_RtfStd as
 select a.*, cast(null as varchar) as LinkRtName, s.StdName, s.StdType, s.DtName, cast(null as varchar) as RtId, cast(null as int) as RttId, cast(null as int) as RtfNo
 from ES_RTF_STD a
