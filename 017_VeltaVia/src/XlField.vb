@@ -65,9 +65,6 @@ Public Class XlField
     Public isUrl As Boolean
     Public CheckDescendant As Boolean
     Public opCondSpec As String
-    ''' <summary>
-    ''' Rng0 and Rng are separate objects, so changing one range never moves the other.
-    ''' </summary>
     Public notNullCondSpec As String
     Public notNullCondDistinct As Boolean
     Public fillPrompt As String
@@ -80,6 +77,9 @@ Public Class XlField
     Public DateAutoPopup As Boolean
     <NonSerialized()> _
     Public PropBinds As ESRtFldPropBinds
+    ''' <summary>
+    ''' Rng0 and Rng are separate objects, so changing one range never moves the other.
+    ''' </summary>
     Private m_oRng0 As XlRng '联动区域：包括事件字段、事件字段依赖列、若为关联字段则还需包括联动字段
     Private m_oRng As XlRng  '列区域，它只是一个用于联动的列范围，不表示行与列之间的关系
 

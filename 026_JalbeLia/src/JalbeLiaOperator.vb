@@ -300,7 +300,6 @@ Public Class JalbeLiaOperator
     Public Sub SaveAsRep(ByVal rcId As String, ByVal nameType As String, ByVal num As Integer, ByRef caseName As String,
                          Optional ByVal fileType As CESEnum_ExportFileType = CESEnum_ExportFileType.ExportFileNormal,
                          Optional ByVal waterMarkXml As String = "") Implements IJalbeLiaOperator.SaveAsRep
-        ' The False before waterMarkXml is fixed for every call from this entry point.
         AppState.XlMain.SaveAsRep(rcId, nameType, num, caseName, fileType)
     End Sub
 
