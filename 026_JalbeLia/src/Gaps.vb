@@ -217,3 +217,43 @@ Friend NotInheritable Class BaseForm
         m_oXl.Help()
     End Sub
 End Class
+
+''' <summary>The edge of a cell whose border the web XML reads (modGetWebContent.f_checkBorderMerge); numbered as the host's
+''' XlBordersIndex.</summary>
+Friend Enum CESBordersIndex
+    CESDiagonalDown = 5
+    CESDiagonalUp = 6
+    CESEdgeLeft = 7
+    CESEdgeTop = 8
+    CESEdgeBottom = 9
+    CESEdgeRight = 10
+End Enum
+
+''' <summary>A cell border's default line in the web XML (modGetWebContent.f_GetLine), numbered as the host's XlLineStyle and
+''' XlBorderWeight.</summary>
+Friend Enum CESLineStyle
+    CESContinuous = 1
+End Enum
+
+Friend Enum CESBorderWeight
+    CESThin = 2
+End Enum
+
+''' <summary>A conditional format's kind as the web XML writes it (modGetWebContent), numbered as the host's
+''' XlFormatConditionType.</summary>
+Friend Enum CESFormatConditionType
+    CESCellValue = 1
+    CESExpression = 2
+    CESColorScale = 3
+    CESDatabar = 4
+    CESTop10 = 5
+    CESIconSets = 6
+    CESUniqueValues = 8
+    CESTextString = 9
+    CESBlanksCondition = 10
+    CESTimePeriod = 11
+    CESAboveAverageCondition = 12
+    CESNoBlanksCondition = 13
+    CESErrorsCondition = 16
+    CESNoErrorsCondition = 17
+End Enum

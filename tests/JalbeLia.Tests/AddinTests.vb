@@ -221,4 +221,31 @@ Public Class AddinTests
             Assert.Equal({"C:\Other\Tool.xla"}, k.GetValueNames())
         End Using
     End Sub
+    ''' <summary>The template's web XML (modGetWebContent) of a template saved and opened again in the host that loaded
+    ''' the add-in: the sheets listed, their cells' values and formula marks.</summary>
+    <Fact>
+    Public Sub ASavedTemplateGivesItsWebXml()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
+        Dim wb = xl.Workbooks.Add()
+        Dim sh = CType(wb.Worksheets(1), Excel.Worksheet)
+        sh.Range("A1").Value = "Amount"
+        sh.Range("B1").Value = 12
+        sh.Range("B2").Formula = "=B1*2"
+        wb.SaveAs(path)
+        wb.Close()
+        xl.Workbooks.Open(path)
+        Dim xml As String = "", errMsg As String = ""
+        Dim ok = tmp_createWebContent(xml, "<bk><sh n=""" & sh.Name & """/></bk>", "", "", errMsg)
+        IO.File.Delete(path)
+        Assert.True(ok, errMsg)
+        Dim web As New Xml.XmlDocument()
+        web.LoadXml(xml)
+        Assert.NotNull(web.SelectSingleNode("/WebContent/bk/sh[@n='" & sh.Name & "']/att/standard"))
+        Assert.Equal("Amount", web.SelectSingleNode("//cssh[@i='1']/c[@r1='1'][@c1='1']/val/@v").Value)
+        Dim formula = CType(web.SelectSingleNode("//cssh[@i='1']/c[@r1='2'][@c1='2']"), Xml.XmlElement)
+        Assert.Equal("1", formula.GetAttribute("fs"))
+        Assert.Equal("24", formula.SelectSingleNode("val/@v").Value)
+    End Sub
 End Class
