@@ -222,7 +222,7 @@ Public Class AddinTests
         End Using
     End Sub
     ''' <summary>The template's web XML (modGetWebContent) of a template saved and opened again in the host that loaded
-    ''' the add-in: the sheets listed, their cells' values and formula marks.</summary>
+    ''' the add-in: the sheets listed, their cells' values and formula marks, the fields' formulas with their calculation order.</summary>
     <Fact>
     Public Sub ASavedTemplateGivesItsWebXml()
         Dim addIn As COMAddIn = Nothing
@@ -233,11 +233,13 @@ Public Class AddinTests
         sh.Range("A1").Value = "Amount"
         sh.Range("B1").Value = 12
         sh.Range("B2").Formula = "=B1*2"
+        sh.Range("B3").Formula = "=B2+1"
         wb.SaveAs(path)
         wb.Close()
         xl.Workbooks.Open(path)
         Dim xml As String = "", errMsg As String = ""
-        Dim ok = tmp_createWebContent(xml, "<bk><sh n=""" & sh.Name & """/></bk>", "", "", errMsg)
+        Dim ok = tmp_createWebContent(xml, "<bk><sh n=""" & sh.Name & """/></bk>",
+                                      "<tabs><t sh=""1"" s=""1""><f r1=""2"" c1=""2"" i=""1""/><f r1=""3"" c1=""2"" i=""2""/></t></tabs>", "", errMsg)
         IO.File.Delete(path)
         Assert.True(ok, errMsg)
         Dim web As New Xml.XmlDocument()
@@ -247,5 +249,8 @@ Public Class AddinTests
         Dim formula = CType(web.SelectSingleNode("//cssh[@i='1']/c[@r1='2'][@c1='2']"), Xml.XmlElement)
         Assert.Equal("1", formula.GetAttribute("fs"))
         Assert.Equal("24", formula.SelectSingleNode("val/@v").Value)
+        ' The fields' formulas in the order they are calculated: B3 reads B2, which reads a plain value.
+        Assert.Equal("1", web.SelectSingleNode("/WebContent/fs/fm/rcs/rc[@r1='2'][@c1='2']/@deep").Value)
+        Assert.Equal("2", web.SelectSingleNode("/WebContent/fs/fm/rcs/rc[@r1='3'][@c1='2']/@deep").Value)
     End Sub
 End Class
