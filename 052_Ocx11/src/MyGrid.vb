@@ -923,6 +923,8 @@ Imports System.Xml
     ''<param name="checked">当showCheckBox为true时，指示checkBox是否被勾选，即是否全选</param>
     ''<param name="name">列名</param>
     ''<param name="ImageLayout">针对DataGridViewImageColumn调整Image的显示，使用DataGridViewImageCellLayout的值</param>
+    ''<param name="frozen">Whether the column stays in place when the grid scrolls sideways</param>
+    ''<param name="minimumWidth">The least width the column may be given (0: the column's own)</param>
     ''<returns>添加的列index</returns>
     ''<remarks></remarks>
     Public Enum CESEnum_GridColEditStyle
@@ -1057,7 +1059,8 @@ Imports System.Xml
     Public Function AddCol(header As String, Optional width As Integer = 100, Optional style As CESEnum_GridColEditStyle = CESEnum_GridColEditStyle.eStyleGeneral,
             Optional dataType As CESEnum_GridColDataType = CESEnum_GridColDataType.eColIsString, Optional headAlign As DataGridViewContentAlignment = DataGridViewContentAlignment.MiddleCenter,
             Optional columnIndex_ As Integer = -1, Optional sortMode As DataGridViewColumnSortMode = DataGridViewColumnSortMode.Automatic, Optional valuesAreIcons As Boolean = False, Optional showCheckBox As Boolean = True,
-            Optional [checked] As Boolean = False, Optional name As String = "", Optional ImageLayout As DataGridViewImageCellLayout = DataGridViewImageCellLayout.Normal) As Integer
+            Optional [checked] As Boolean = False, Optional name As String = "", Optional ImageLayout As DataGridViewImageCellLayout = DataGridViewImageCellLayout.Normal,
+            Optional frozen As Boolean = False, Optional minimumWidth As Integer = 0) As Integer
         Dim oCol As DataGridViewColumn
         ' Any error, including an insert position outside the column range, makes the function
         ' return -1 through L1.
@@ -1145,6 +1148,8 @@ Imports System.Xml
 
         End If
         oCol.Name = name
+        oCol.Frozen = frozen
+        If minimumWidth > 0 Then oCol.MinimumWidth = minimumWidth
 
         ' Only positive widths are scaled for DPI: 100 at 1.25 becomes 125. Width 0 hides the
         ' column and also makes it fixed and unsortable. A width below the column's minimum is

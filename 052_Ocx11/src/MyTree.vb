@@ -311,7 +311,8 @@ Partial Public Class MyTree
               Optional ByVal NoCheckBoxes As Boolean = False,
               Optional ByVal Expand As Boolean = False,
               Optional ByVal checked As Boolean = False,
-              Optional ByVal color As Drawing.Color = Nothing) As TreeNode
+              Optional ByVal color As Drawing.Color = Nothing,
+              Optional ByVal index As Integer = -1) As TreeNode
         Dim node As TreeNode
         ' An empty icon gives no image. A numeric icon is used as an image index, and any other
         ' text as an image key. An empty selectedIcon reuses icon.
@@ -327,6 +328,11 @@ Partial Public Class MyTree
             node = parentNodes.Add(key, text, icon, CStr(IIf(selectedIcon = "", icon, selectedIcon)))
         End If
         node.ToolTipText = text
+        ' A node given a position goes there among its siblings; -1 leaves it last.
+        If index >= 0 Then
+            node.Remove()
+            parentNodes.Insert(index, node)
+        End If
 
         'Luu key cay vao hash table
         If m_hNode.ContainsKey(key) = True Then
@@ -365,6 +371,7 @@ Partial Public Class MyTree
     ''' <param name="Expand">True: xổ ra tất cả các nhánh con</param>
     ''' <param name="checked">Đánh dấu node đang được chọn</param>
     ''' <param name="color">Mầu sắc node. Mặc định không đổi màu. Theo màu sắc của máy</param>
+    ''' <param name="index">The node's position among its siblings; -1 adds it last</param>
     ''' <returns></returns>
     Public Function AddNode(ByVal key As String,
         ByVal text As String,
@@ -374,9 +381,10 @@ Partial Public Class MyTree
               Optional ByVal NoCheckBoxes As Boolean = False,
               Optional ByVal Expand As Boolean = False,
               Optional ByVal checked As Boolean = False,
-              Optional ByVal color As Drawing.Color = Nothing) As TreeNode
+              Optional ByVal color As Drawing.Color = Nothing,
+              Optional ByVal index As Integer = -1) As TreeNode
         Dim pParentNodes As TreeNodeCollection = GetParentNodes(fkey)
-        AddNode = AddNode(key, text, pParentNodes, icon, selectedIcon, NoCheckBoxes, Expand, checked, color)
+        AddNode = AddNode(key, text, pParentNodes, icon, selectedIcon, NoCheckBoxes, Expand, checked, color, index)
     End Function
 
     ' Hien thi checkbox
@@ -623,6 +631,16 @@ Partial Public Class MyTree
 
     End Sub
 #End Region
+
+    ''' <summary>Whether the owner draws the nodes' texts (the DrawNode event) instead of the tree.</summary>
+    Public Property NeedDrawNodeCustom As Boolean
+        Get
+            Return DrawMode <> TreeViewDrawMode.Normal
+        End Get
+        Set(ByVal value As Boolean)
+            DrawMode = If(value, TreeViewDrawMode.OwnerDrawText, TreeViewDrawMode.Normal)
+        End Set
+    End Property
 
     ''' <summary>
     ''' The selected node, also after the tree's window is gone: Mono's tree forgets its selection when a closed dialog

@@ -33,6 +33,50 @@ Public Class SearchBoxControl
         End Set
     End Property
 
+    ''' <summary>The text searched for.</summary>
+    Public Property SearchTxtContent As String
+        Get
+            Return Me.txtContent.Text
+        End Get
+        Set(ByVal value As String)
+            Me.txtContent.Text = value
+        End Set
+    End Property
+
+    ''' <summary>The match (1-based) that the search shows focused and scrolls to.</summary>
+    Public Property SelectedIndex As Integer
+        Get
+            Return Me.m_iSelectedIndex
+        End Get
+        Set(ByVal value As Integer)
+            Me.m_iSelectedIndex = value
+        End Set
+    End Property
+
+    ''' <summary>Whether the up and down buttons wrap from the last match to the first and back.</summary>
+    Public Property CircularSearch As Boolean = True
+
+    ''' <summary>Whether the up and down buttons stay enabled while nothing is found.</summary>
+    Public Property CanUpDownWhenNoResult As Boolean
+
+    ''' <summary>Whether the box may be collapsed to its find button (Collopsed).</summary>
+    Public Property CanCollopse As Boolean
+
+    Private m_bCollopsed As Boolean
+    ''' <summary>Collapsed, only the find button shows; a box that cannot collapse stays open.</summary>
+    Public Property Collopsed As Boolean
+        Get
+            Return m_bCollopsed
+        End Get
+        Set(ByVal value As Boolean)
+            m_bCollopsed = value AndAlso CanCollopse
+            Me.txtContent.Visible = Not m_bCollopsed
+            Me.lblResult.Visible = Not m_bCollopsed
+            Me.btnUp.Visible = Not m_bCollopsed
+            Me.btnDown.Visible = Not m_bCollopsed
+        End Set
+    End Property
+
     ''' <summary>
     ''' From here on, RefreshStatus leaves the label empty and zero-width.
     ''' </summary>
@@ -138,8 +182,8 @@ Public Class SearchBoxControl
     End Sub
 
     Private Sub RefreshStatus()
-        Me.btnUp.Enabled = Me.m_iSelectedCount > 0
-        Me.btnDown.Enabled = Me.m_iSelectedCount > 0
+        Me.btnUp.Enabled = Me.m_iSelectedCount > 0 OrElse CanUpDownWhenNoResult
+        Me.btnDown.Enabled = Me.m_iSelectedCount > 0 OrElse CanUpDownWhenNoResult
 
         ' Image 0 is keyed find and image 1 is keyed delete.
         If String.IsNullOrEmpty(txtContent.Text) Then
@@ -167,12 +211,12 @@ Public Class SearchBoxControl
     End Sub
 
     ''' <summary>
-    ''' Wraps from the first match to the last. The search reruns to move the highlight.
+    ''' With CircularSearch, wraps from the first match to the last. The search reruns to move the highlight.
     ''' </summary>
     Private Sub btnUp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUp.Click
         If m_iSelectedIndex > 1 Then
             m_iSelectedIndex -= 1
-        Else
+        ElseIf CircularSearch Then
             m_iSelectedIndex = m_iSelectedCount
         End If
         SearchContent()
@@ -180,12 +224,12 @@ Public Class SearchBoxControl
     End Sub
 
     ''' <summary>
-    ''' Wraps from the last match back to the first.
+    ''' With CircularSearch, wraps from the last match back to the first.
     ''' </summary>
     Private Sub btnDown_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDown.Click
         If m_iSelectedIndex < m_iSelectedCount Then
             m_iSelectedIndex += 1
-        Else
+        ElseIf CircularSearch Then
             m_iSelectedIndex = 1
         End If
         SearchContent()

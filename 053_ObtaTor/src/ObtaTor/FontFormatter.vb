@@ -1,15 +1,5 @@
 Namespace ObtaTor
     ''' <summary>
-    ''' The dialogs' texts by resource id (VeltaVia's resources, through its ResourceControl; an id that is not there
-    ''' gives the default text).
-    ''' </summary>
-    Public Module Localizer
-        Public Function tdy(resId As Object, Optional defaultText As String = "") As String
-            Return ResourceControl.LoadResString(CStr(resId), defaultText)
-        End Function
-    End Module
-
-    ''' <summary>
     ''' Names of the cell font styles, in the order their index is stored (0 normal, 1 italic, 2 bold, 3 bold italic).
     ''' </summary>
     Public NotInheritable Class FontFormatter
