@@ -3418,9 +3418,9 @@ create or replace view ES_v_DataDomain as
 select a.*, cast(null as int) as BeenUsed
 from ES_DataDomain a
 ;
--- ES_v_DataField: the code names no source for FldFullName, D, TabRealName; NULL here.
+-- ES_v_DataField: the code names no source for FldFullName, D, TabRealName, IsWebApi; NULL here.
 create or replace view ES_v_DataField as
-select a.*, j1.State, j1.IsView, j1.BuiltIn, j1.DsId, cast(null as varchar) as FldFullName, cast(null as int) as D, cast(null as varchar) as TabRealName
+select a.*, j1.State, j1.IsView, j1.BuiltIn, j1.DsId, cast(null as varchar) as FldFullName, cast(null as int) as D, cast(null as varchar) as TabRealName, j1.IfCanMap, cast(null as int) as IsWebApi
 from ES_DataField a
 left join ES_DataTable j1 on j1.dtid = a.dtid
 ;
