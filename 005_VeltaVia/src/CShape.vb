@@ -3,12 +3,12 @@ Imports System.Globalization
 Imports System.Xml
 
 ''' <summary>
-''' A node of the workflow diagram (017's Uo_BaseGraphic, frmDgn_wf): a box with its text, picture and style, the keys of
-''' the connectors (CLine) that end on it, and the anchor points the connectors attach to: 0 top-left, then clockwise 1
-''' top, 2 top-right, 3 right, 4 bottom-right, 5 bottom, 6 bottom-left, 7 left; 8 and 9 on the top edge and 10 and 11 on
-''' the bottom edge at a quarter and three quarters. A drag moves the box (State Center) or, from an edge, moves that
-''' edge. Style is the task kind frmDgn_wf draws: 1 task, 2 merge, 3 joint, 4 embedded, 5 transfer, 6 end. ObtaTor's
-''' diagram (053's Uo_BaseGraphic) has its own copy of this class.
+''' A node of the workflow diagram (053's Uo_BaseGraphic, drawn for 017's frmDgn_wf and frmDm_DependStru and for
+''' ObtaTor): a box with its text, picture and style, the keys of the connectors (CLine) that end on it, and the anchor
+''' points the connectors attach to: 0 top-left, then clockwise 1 top, 2 top-right, 3 right, 4 bottom-right, 5 bottom, 6
+''' bottom-left, 7 left; 8 and 9 on the top edge and 10 and 11 on the bottom edge at a quarter and three quarters. A drag
+''' moves the box (State Center) or, from an edge, moves that edge. Style is the task kind frmDgn_wf draws: 1 task, 2
+''' merge, 3 joint, 4 embedded, 5 transfer, 6 end.
 ''' </summary>
 Public Class CShape
     Public Const iMergeTask As Integer = 2
@@ -296,7 +296,7 @@ Public Class CShape
     End Sub
 
     ''' <summary>The node's element in the diagram XML that Uo_BaseGraphic.XmlToGraphic reads back.</summary>
-    Public Function ShapesToXml() As String
+    Public Function ToXml() As String
         Return Graphic(1)
     End Function
 

@@ -97,12 +97,6 @@ Public Class Uo_BaseGraphic
             Return DirectCast(m_oShapes(keyOrIndex), CShape)
         End Get
     End Property
-    ''' <summary>The shape of a key or 1-based position, as the connectors (CLine) index the diagram.</summary>
-    Default Public ReadOnly Property Item(ByVal keyOrIndex As Object) As CShape
-        Get
-            Return Shapes(keyOrIndex)
-        End Get
-    End Property
     ''' <summary>
     ''' Returns the internal collection itself, so changes made through it change the diagram.
     ''' </summary>
@@ -642,7 +636,7 @@ Public Class Uo_BaseGraphic
             iIndex = m_oShapes.Count
             If iIndex > 0 Then
                 For ii = 1 To iIndex Step 1
-                    oShape = CType(m_oShapes(ii), CShape)
+                    oShape = CShape(m_oShapes(ii))
                     sXml = oShape.ShapesToXml
                     ' xmlElement is never attached to xmlDoc, so each LoadXml replaces only the
                     ' parsed fragment. Its root can then be moved under Nodes because it has
@@ -659,8 +653,8 @@ Public Class Uo_BaseGraphic
             iIndex = m_oLines.Count
             If iIndex > 0 Then
                 For ii = 1 To iIndex Step 1
-                    oLine = CType(m_oLines(ii), CLine)
-                    sXml = oLine.ToXml
+                    oLine = CLine(m_oLines(ii))
+                    sXml = oLine.LinesToXml
                     xmlDoc.LoadXml(sXml)
                     xmlNode = xmlDoc.DocumentElement
                     xmlLines.AppendChild(xmlNode)
@@ -713,25 +707,25 @@ Public Class Uo_BaseGraphic
             xmlDoc.LoadXml(sXml)
 
             xmlElement = xmlDoc.DocumentElement
-            ' zoomFactor is ByRef, so a zf stored in the XML replaces the caller's and is
+            ' zoomFactor is ByRef, so a value stored in the XML replaces the caller's and is
             ' handed back. Every stored coordinate and size is divided by it: x=300 with
             ' zoomFactor 1.5 loads as 200.
-            If xmlElement.GetAttribute("zf") <> "" Then zoomFactor = xmlElement.GetAttribute("zf")
+            If xmlElement.GetAttribute("zoomFactor") <> "" Then zoomFactor = xmlElement.GetAttribute("zoomFactor")
             '读取iFirShape值；
             If xmlElement.GetAttribute("iFirShape") <> "" Then m_iFirShape = xmlElement.GetAttribute("iFirShape")
 
-            ' When the root has children, w and h must hold numbers. CSng of an
+            ' When the root has children, picWidth and picHeight must hold numbers. CSng of an
             ' empty attribute throws and stops the load.
             If xmlElement.ChildNodes.Count > 0 Then
                 With xmlElement
-                    width = CSng(.GetAttribute("w")) / zoomFactor
-                    height = CSng(.GetAttribute("h")) / zoomFactor
+                    width = CSng(.GetAttribute("picWidth")) / zoomFactor
+                    height = CSng(.GetAttribute("picHeight")) / zoomFactor
                 End With
-                For Each xmlNode In xmlElement.SelectNodes("shapes/shape")
+                For Each xmlNode In xmlElement.SelectNodes("Nodes/Shape")
                     nodeX = CSng(xmlNode.GetAttribute("x")) / zoomFactor
                     nodeY = CSng(xmlNode.GetAttribute("y")) / zoomFactor
-                    width = CSng(xmlNode.GetAttribute("w")) / zoomFactor
-                    height = CSng(xmlNode.GetAttribute("h")) / zoomFactor
+                    width = CSng(xmlNode.GetAttribute("width")) / zoomFactor
+                    height = CSng(xmlNode.GetAttribute("height")) / zoomFactor
 
                     ' x and y track the far right and bottom edge of all shapes plus a 100 px
                     ' margin. A shape at 200 with width 64 gives 364. setGriphicSize then grows
@@ -740,20 +734,20 @@ Public Class Uo_BaseGraphic
                     y = Max(CInt(y), CInt(nodeY + height + 100))
                     oShape = New CShape()
                     With oShape
-                        .AddLine(xmlNode.GetAttribute("lines"))
-                        .Text = xmlNode.GetAttribute("text")
+                        .AddLine(xmlNode.GetAttribute("sLines"))
+                        .Text = xmlNode.GetAttribute("Text")
                         ' Position and size are passed as absolute values, while the extent above
                         ' uses the signed ones.
                         .Add(Math.Abs(nodeX), Math.Abs(nodeY), Me, picGraphic.CreateGraphics(), Math.Abs(width), Math.Abs(height))
-                        .Key = xmlNode.GetAttribute("key")
-                        .Style = xmlNode.GetAttribute("style")
-                        .Selected = CBool(xmlNode.GetAttribute("selected"))
-                        .ImgPath = xmlNode.GetAttribute("imgPath")
+                        .Key = xmlNode.GetAttribute("Key")
+                        .Style = xmlNode.GetAttribute("Style")
+                        .Selected = CBool(xmlNode.GetAttribute("Selected"))
+                        .ImgPath = xmlNode.GetAttribute("ImgPath")
                         ' A missing or empty TextAlign loads as Center.
-                        If IsNothing(xmlNode.GetAttributeNode("textAlign")) OrElse xmlNode.GetAttribute("textAlign") = "" Then
+                        If IsNothing(xmlNode.GetAttributeNode("TextAlign")) OrElse xmlNode.GetAttribute("TextAlign") = "" Then
                             oShape.TextAlign = CESEnum_TextAlign.Center
                         Else
-                            oShape.TextAlign = CInt(xmlNode.GetAttribute("textAlign"))
+                            oShape.TextAlign = CInt(xmlNode.GetAttribute("TextAlign"))
                         End If
 
                         '用于菜单显示上下文和添加多节点位置；不设置的话，可能报错；
@@ -769,34 +763,34 @@ Public Class Uo_BaseGraphic
 
                 ' Lines are loaded after all shapes because each one looks up its start and end
                 ' shape by key. A key with no loaded shape throws and ends the load.
-                For Each xmlNode In xmlElement.SelectNodes("lines/line")
-                    startN = xmlNode.GetAttribute("startKey") 'Node
-                    e = xmlNode.GetAttribute("endKey")  'Node
-                    If IsNumeric(xmlNode.GetAttribute("lColor")) Then
-                        color = Color.FromArgb(CInt(xmlNode.GetAttribute("lColor")))
+                For Each xmlNode In xmlElement.SelectNodes("Lines/Line")
+                    startN = xmlNode.GetAttribute("startN") 'Node
+                    e = xmlNode.GetAttribute("endN")  'Node
+                    If IsNumeric(xmlNode.GetAttribute("color")) Then
+                        color = Color.FromArgb(CInt(xmlNode.GetAttribute("color")))
                     Else
                         color = Color.Green
                     End If
                     ' A missing width defaults to 2, a missing style to 1 and a non-numeric colour
                     ' to green.
-                    lWidth = IIf(xmlNode.GetAttribute("lWidth") = "", 2, xmlNode.GetAttribute("lWidth"))
+                    lWidth = IIf(xmlNode.GetAttribute("LWidth") = "", 2, xmlNode.GetAttribute("LWidth"))
                     '默认多边型
 
                     oLine = New CLine()
                     With oLine
-                        .Style = IIf(xmlNode.GetAttribute("style") = "", 1, xmlNode.GetAttribute("style"))
+                        .Style = IIf(xmlNode.GetAttribute("Style") = "", 1, xmlNode.GetAttribute("Style"))
                         .Add(startN, e, Me)
                         .LineColor = color
                         .LineWidth = lWidth
-                        .Key = xmlNode.GetAttribute("key")
+                        .Key = xmlNode.GetAttribute("Key")
                         ' Selected must read as a Boolean, and an empty attribute makes CBool
                         ' throw.
-                        .Selected = CBool(xmlNode.GetAttribute("selected"))
+                        .Selected = CBool(xmlNode.GetAttribute("Selected"))
                         .StartPId = xmlNode.GetAttribute("startPId")
                         .EndPId = xmlNode.GetAttribute("endPId")
                         ' GetAttribute already decodes entities, so these replacements only affect
                         ' text that was stored escaped twice.
-                        .Desc = xmlNode.GetAttribute("desc").Replace("&lt;", "<").Replace("&gt;", ">")
+                        .Desc = xmlNode.GetAttribute("Desc").Replace("&lt;", "<").Replace("&gt;", ">")
 
                         If startN = e Then
                             m_oShapes.Item(e).AddLine(.Key)
@@ -806,10 +800,10 @@ Public Class Uo_BaseGraphic
                             m_oShapes.Item(e).AddLine(.Key)
                         End If
 
-                        ' movePoint must hold at least six numbers separated by ",". These are three
+                        ' MoveP must hold at least six numbers separated by "§". These are three
                         ' x/y pairs for move points 0 to 2, each divided by zoomFactor. Fewer
                         ' values or an empty attribute throws.
-                        sArr = Split(xmlNode.GetAttribute("movePoint"), ",")
+                        sArr = Split(xmlNode.GetAttribute("MoveP"), "§")
                         For iNum = 0 To UBound(sArr)
                             sArr(iNum) = CSng(sArr(iNum)) / zoomFactor
                         Next

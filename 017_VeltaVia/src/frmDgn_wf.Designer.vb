@@ -51,7 +51,7 @@ Partial Class frmDgn_wf
         Me.btnTaskNodeSearch = New System.Windows.Forms.ToolStripButton
         Me.btnSave = New System.Windows.Forms.ToolStripButton
         Me.btnClose = New System.Windows.Forms.ToolStripButton
-        Me.picGraphic = New VeltaVia.Uo_BaseGraphic
+        Me.picGraphic = New VeltaVia.ObtaTor.Uo_BaseGraphic
         Me.cms = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.mTask = New System.Windows.Forms.ToolStripMenuItem
         Me.mRoute = New System.Windows.Forms.ToolStripMenuItem
@@ -429,7 +429,7 @@ Partial Class frmDgn_wf
     Private WithEvents btnPrint As System.Windows.Forms.ToolStripButton
     Private WithEvents btnSave As System.Windows.Forms.ToolStripButton
     Private WithEvents btnClose As System.Windows.Forms.ToolStripButton
-    Private WithEvents picGraphic As VeltaVia.Uo_BaseGraphic
+    Private WithEvents picGraphic As VeltaVia.ObtaTor.Uo_BaseGraphic
     Private WithEvents cms As System.Windows.Forms.ContextMenuStrip
     Private WithEvents mTask As System.Windows.Forms.ToolStripMenuItem
     Private WithEvents mRoute As System.Windows.Forms.ToolStripMenuItem

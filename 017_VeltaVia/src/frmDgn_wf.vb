@@ -255,7 +255,8 @@ errHand:
 
     End Sub
 
-    Private Sub PicGraphic_eventMouseDown(ByVal x As Integer, ByVal y As Integer) Handles picGraphic.EventMouseDown
+    Private Sub PicGraphic_eventMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs) Handles picGraphic.EventMouseDown
+        Dim x As Integer = e.X, y As Integer = e.Y
         Dim oS As CShape
 
         Dim sNameL As String, sNameS As String

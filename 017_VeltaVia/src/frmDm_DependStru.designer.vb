@@ -25,7 +25,7 @@ Partial Class frmDm_DependStru
         Me.tspButAddLine = New System.Windows.Forms.ToolStripButton
         Me.tspButDel = New System.Windows.Forms.ToolStripButton
         Me.tspButSave = New System.Windows.Forms.ToolStripButton
-        Me.UoGraphic = New VeltaVia.Uo_BaseGraphic
+        Me.UoGraphic = New VeltaVia.ObtaTor.Uo_BaseGraphic
         Me.ToolStrip1.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -117,5 +117,5 @@ Partial Class frmDm_DependStru
     Friend WithEvents tspButAddLine As System.Windows.Forms.ToolStripButton
     Friend WithEvents tspButSave As System.Windows.Forms.ToolStripButton
     Friend WithEvents tspButDel As System.Windows.Forms.ToolStripButton
-    Friend WithEvents UoGraphic As VeltaVia.Uo_BaseGraphic
+    Friend WithEvents UoGraphic As VeltaVia.ObtaTor.Uo_BaseGraphic
 End Class

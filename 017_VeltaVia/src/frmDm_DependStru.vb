@@ -138,7 +138,8 @@ Public Class frmDm_DependStru
 
     End Sub
 
-    Private Sub uoGraphic_eventMouseDown(ByVal x As Integer, ByVal y As Integer) Handles UoGraphic.EventMouseDown
+    Private Sub uoGraphic_eventMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs) Handles UoGraphic.EventMouseDown
+        Dim x As Integer = e.X, y As Integer = e.Y
         Try
             If m_bLine = False Then
                 ' A queued document already on the graph is dropped with a message, not placed a

@@ -9,13 +9,13 @@ Public Class DiagramTests
 
     <Fact>
     Public Sub DiagramIsSavedAsXmlAndLoadedBack()
-        Dim g As New ObtaTor.Uo_BaseGraphic()
+        Dim g As New VeltaVia.ObtaTor.Uo_BaseGraphic()
         Dim a As String = g.AddShape(40, 40, 7, "Start", "")
         Dim b As String = g.AddShape(300, 200, 7, "Approve", "")
         Dim ln As String = g.AddLine(a, b, 1, Color.Green)
         Dim xml As String = g.GraphicToXml()
 
-        Dim loaded As New ObtaTor.Uo_BaseGraphic()
+        Dim loaded As New VeltaVia.ObtaTor.Uo_BaseGraphic()
         loaded.XmlToGraphic(xml)
         Assert.Equal(2, loaded.Shapes.Count)
         Assert.Equal("Approve", loaded(b).Text)
@@ -30,7 +30,7 @@ Public Class DiagramTests
 
     <Fact>
     Public Sub RemovingATaskRemovesItsConnectors()
-        Dim g As New ObtaTor.Uo_BaseGraphic()
+        Dim g As New VeltaVia.ObtaTor.Uo_BaseGraphic()
         Dim a As String = g.AddShape(40, 40, 7, "Start", "")
         Dim b As String = g.AddShape(300, 40, 7, "Approve", "")
         Dim c As String = g.AddShape(300, 300, 7, "End", "")
@@ -48,7 +48,7 @@ Public Class DiagramTests
 
     <Fact>
     Public Sub DraggingATaskMovesItAndItsConnector()
-        Dim g As New ObtaTor.Uo_BaseGraphic()
+        Dim g As New VeltaVia.ObtaTor.Uo_BaseGraphic()
         Dim a As String = g.AddShape(40, 40, 7, "Start", "")
         Dim b As String = g.AddShape(40, 300, 7, "Approve", "")
         Dim ln As String = g.AddLine(a, b, 1, Color.Green)

@@ -73,7 +73,7 @@ Public Class DesignerDialogTests
             Dim dlg As New frmDgn_wf()
             Drive(dlg, Sub() dlg.ShowAndReturn(tmp.RtId, tmp.RtName),
                   Sub()
-                      Dim pic As Uo_BaseGraphic = dlg.Controls.Find("picGraphic", True).OfType(Of Uo_BaseGraphic)().Single()
+                      Dim pic As ObtaTor.Uo_BaseGraphic = dlg.Controls.Find("picGraphic", True).OfType(Of ObtaTor.Uo_BaseGraphic)().Single()
                       If reopen Then
                           drawn.AddRange(pic.Shapes.Cast(Of CShape).Select(Function(s) s.Text))
                       Else

@@ -26,11 +26,4 @@ Namespace ObtaTor
             End Set
         End Property
     End Class
-
-    ''' <summary>
-    ''' Base of this library's user controls (VeltaVia's Uo_BaseControl).
-    ''' </summary>
-    Public Class Uo_BaseControl
-        Inherits VeltaVia.Uo_BaseControl
-    End Class
 End Namespace
