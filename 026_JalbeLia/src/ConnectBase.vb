@@ -449,6 +449,7 @@ Friend Class ConnectBase
         Param.ES2011fDpi = CSng(JsonConvert.DeserializeAnonymousType(__para, New With {.fDpi = 1.0}).fDpi)
         g_newConnState = Param.conn
         g_oXlMain = New ESXlMain(esclient11OperatorObj)
+        m_oOperator.Host = esclient11OperatorObj
         g_oXlMain.Init(
             Param.conn, _
             Param.cmdxml, _

@@ -25,6 +25,10 @@ Public Class xlOperator
         AppState.XlOperator = Me
     End Sub
 
+    ''' <summary>The desktop client that signed in (outerLogin's object): CMControl tells it of changed globals, ES messages
+    ''' and document data.</summary>
+    Public Property Host As Object
+
 #Region "The ribbon"
     ''' <summary>The menus before the login: only the login, help and about commands show.</summary>
     Public Sub initMenu()

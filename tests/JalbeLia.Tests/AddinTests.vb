@@ -62,6 +62,18 @@ Public Class AddinTests
         Public Sub Active(hwnd As Integer)
             Calls.Add("Active")
         End Sub
+
+        Public Sub AppInstance_Active(hwnd As Integer)
+            Calls.Add("AppInstance_Active")
+        End Sub
+
+        Public Sub AppInstance_ExcelAppHwndAtOpening(hwnd As Integer)
+            Calls.Add("AppInstance_ExcelAppHwndAtOpening")
+        End Sub
+
+        Public Sub UpdateGlobalVariable()
+            Calls.Add("UpdateGlobalVariable")
+        End Sub
     End Class
 
     Private Shared Function Visible(connect As Connect, id As String) As Boolean
