@@ -109,8 +109,13 @@ Public Class xlOperator
         CustomUIMenuState(id, enabled)
     End Sub
 
-    Public Sub SetMenu(ByVal id As CESEnum_MenuPara, ByVal enabled As Boolean)
+    ''' <summary>A command shown or not; caption, when given, is its label (the case's save command).</summary>
+    Public Sub SetMenu(ByVal id As CESEnum_MenuPara, ByVal enabled As Boolean, Optional ByVal caption As String = "")
         CustomUIMenuState(id, enabled)
+        If caption = "" Then Exit Sub
+        For Each node As Xml.XmlElement In CustomUIState.getNode("Bar_0").OwnerDocument.SelectNodes("//*[@MenuPara='" & CInt(id) & "']")
+            node.SetAttribute("Label", caption)
+        Next
     End Sub
 
     Public Sub DealMenu(ByVal id As CESEnum_MenuPara, ByVal enabled As Boolean)
@@ -550,5 +555,128 @@ Public Class xlOperator
             Return OATOGetVersion() >= 15
         End Get
     End Property
+#End Region
+#Region "Opening a template (the facade's TmpOpen_, RegNewBook, ActiveActBook; the template book XlTmpBook)"
+    ''' <summary>The user's recent designed templates ("ids|names" as the core lists them) fill the open-template menu.</summary>
+    Public Sub SaveOperator(ByVal recentDgnTmps As String)
+        FillList(CESEnum_TopMenu.Design, "openTmp_Click", recentDgnTmps, m_bLogined)
+        RibbonMenuRefresher.RefreshTopMenu()
+    End Sub
+
+    ''' <summary>The active case's rules that the user may apply ("ids#names#types", each "|"-separated; none: ""): the
+    ''' apply-rules command shows when there are any.</summary>
+    Public Sub SetRules(ByVal rules As String)
+        m_sRules = rules
+        CustomUIMenuState(CESEnum_MenuPara.ApplyRule, rules <> "")
+    End Sub
+
+    Private m_sRules As String = ""
+
+    ''' <summary>Screen updating set to value; the old state is returned.</summary>
+    Public Function ScreenUpdating(ByVal value As Boolean) As Boolean
+        Return GetScreenUpdating(value)
+    End Function
+
+    Public Sub ScreenUpdate(ByVal value As Boolean)
+        m_oXl.ScreenUpdating = value
+    End Sub
+
+    ''' <summary>The host's events on (True) or off; ChgSheetEvents returns the old state.</summary>
+    Public Function ChgSheetEvents(ByVal enabled As Boolean) As Boolean
+        Return EnableEvent(enabled)
+    End Function
+
+    Public Sub HandleSheetEvent(ByVal enabled As Boolean)
+        m_oXl.EnableEvents = enabled
+    End Sub
+
+    ''' <summary>Automatic calculation on (True) or off; AutoCalc returns whether it was on, Calculate turns it back (the
+    ''' host recalculates then).</summary>
+    Public Function AutoCalc(ByVal automatic As Boolean) As Boolean
+        Return GetPerfZero(automatic)
+    End Function
+
+    Public Sub Calculate(ByVal automatic As Boolean)
+        PerfZero(automatic)
+    End Sub
+
+    ''' <summary>Opens the book checked out into workDir (fileName: its name there) in the host.</summary>
+    Public Function PreOpenFile(ByVal workDir As String, ByVal fileName As String, ByVal bkType As CESEnum_BookType) As Boolean
+        Return openBook(workDir, fileName, bkType)
+    End Function
+
+    ''' <summary>The paste rights of the book type (the case's template properties).</summary>
+    Public Sub SetBookProp(ByVal bkType As CESEnum_BookType, ByVal canPaste As Boolean, ByVal pasteVOnly As Boolean, ByVal lockFormula As Boolean)
+        bookProp(bkType, canPaste, pasteVOnly, lockFormula, False)
+    End Sub
+
+    ''' <summary>The host's caption: set to caption when one is given; the caption is returned.</summary>
+    Public Function AppCaption(Optional ByVal caption As String = Nothing) As String
+        If caption IsNot Nothing Then m_oXl.Caption = caption
+        Return CStr(m_oXl.Caption)
+    End Function
+
+    ''' <summary>The count of the host's books (none: 0) and the active one.</summary>
+    Public ReadOnly Property AddinTag As Integer
+        Get
+            Return m_oXl.Workbooks.Count
+        End Get
+    End Property
+
+    Public ReadOnly Property ActWorkbook As Workbook
+        Get
+            Return m_oXl.ActiveWorkbook
+        End Get
+    End Property
+
+    ''' <summary>Excel before 2013 shows its books in one window.</summary>
+    Public Function MDIMode() As Boolean
+        Return Not IsEqualOrGreaterExcel2013
+    End Function
+
+    ''' <summary>Only WPS unfreezes its window by itself after a book opens.</summary>
+    Public ReadOnly Property AutoUnFreeze As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>The active sheet's protection (wasProtected); SheetIsProtected(False) only asks.</summary>
+    Public Function SheetIsProtected(ByVal unprotect As Boolean) As Boolean
+        Dim sh As Worksheet = CType(m_oXl.ActiveSheet, Worksheet)
+        SheetIsProtected = sh.ProtectContents
+        If unprotect Then sh.Unprotect()
+    End Function
+
+    Public Sub UnProtectSheet()
+        CType(m_oXl.ActiveSheet, Worksheet).Unprotect()
+    End Sub
+
+    Public Sub ProtectSheet(ByVal contents As Boolean)
+        CType(m_oXl.ActiveSheet, Worksheet).Protect(Contents:=contents)
+    End Sub
+
+    ''' <summary>Names a table's or a field's cells in the active book (TIBR…, FLD…).</summary>
+    Public Sub SetRangeName(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer,
+                            ByVal name As String, Optional ByVal chgUsedRange As Boolean = False)
+        setRngName(sheetId, r1, c1, r2, c2, name, chgUsedRange)
+    End Sub
+
+    ''' <summary>The active book's type (a template, a case or a plain book), as the ribbon's commands ask it.</summary>
+    Public Sub DealMsoItem(ByVal bkType As CESEnum_BookType)
+        m_eActBookType = bkType
+        RibbonController.InvalidateControlById("")
+    End Sub
+
+    Private m_eActBookType As CESEnum_BookType = CESEnum_BookType.BkGeneral
+
+    ''' <summary>The home's settings on the active book's window: headings, gridlines and the formula bar hidden or not.</summary>
+    Public Sub HideExcelUI(ByVal hideHead As Boolean, ByVal hideGridline As Boolean, ByVal hideEditBox As Boolean)
+        If m_oXl.ActiveWindow IsNot Nothing Then
+            m_oXl.ActiveWindow.DisplayHeadings = Not hideHead
+            m_oXl.ActiveWindow.DisplayGridlines = Not hideGridline
+        End If
+        m_oXl.DisplayFormulaBar = Not hideEditBox
+    End Sub
 #End Region
 End Class

@@ -38,7 +38,8 @@ namespace Microsoft.Office.Interop.Excel
             object WriteResPassword = null, object IgnoreReadOnlyRecommended = null, object Origin = null, object Delimiter = null,
             object Editable = null, object Notify = null, object Converter = null, object AddToMru = null, object Local = null, object CorruptLoad = null)
         {
-            var full = System.IO.Path.GetFullPath(Filename);
+            // A rooted path keeps the name it was opened by (as a Windows path is its own full name).
+            var full = System.IO.Path.IsPathRooted(Filename) ? Filename : System.IO.Path.GetFullPath(Filename);
             if (!File.Exists(full)) throw new COMException("The file could not be found: " + full);
             var open = m_items.FirstOrDefault(b => string.Equals(b.FullName, full, StringComparison.OrdinalIgnoreCase));
             if (open != null) { open.Activate(); return open; }
