@@ -566,11 +566,8 @@ Public Class xlOperator
     ''' <summary>The active case's rules that the user may apply ("ids#names#types", each "|"-separated; none: ""): the
     ''' apply-rules command shows when there are any.</summary>
     Public Sub SetRules(ByVal rules As String)
-        m_sRules = rules
         CustomUIMenuState(CESEnum_MenuPara.ApplyRule, rules <> "")
     End Sub
-
-    Private m_sRules As String = ""
 
     ''' <summary>Screen updating set to value; the old state is returned.</summary>
     Public Function ScreenUpdating(ByVal value As Boolean) As Boolean
@@ -662,13 +659,10 @@ Public Class xlOperator
         setRngName(sheetId, r1, c1, r2, c2, name, chgUsedRange)
     End Sub
 
-    ''' <summary>The active book's type (a template, a case or a plain book), as the ribbon's commands ask it.</summary>
+    ''' <summary>Another book (a template, a case or a plain book) is active: the ribbon asks its commands' state again.</summary>
     Public Sub DealMsoItem(ByVal bkType As CESEnum_BookType)
-        m_eActBookType = bkType
         RibbonController.InvalidateControlById("")
     End Sub
-
-    Private m_eActBookType As CESEnum_BookType = CESEnum_BookType.BkGeneral
 
     ''' <summary>The home's settings on the active book's window: headings, gridlines and the formula bar hidden or not.</summary>
     Public Sub HideExcelUI(ByVal hideHead As Boolean, ByVal hideGridline As Boolean, ByVal hideEditBox As Boolean)
