@@ -171,6 +171,14 @@ Public Class AddinTests
                 CType(xl.COMAddIns.Item("JalbeLia.Connect").Object, Connect).outerLogin(client)
             End Sub)
         signIn.Start()
+        Dim launcher As ESClientAuto.IConnect = New ESClientAuto.Connect()
+        Dim shown = ErrorsShown(Sub() launcher.DealWi("127.0.0.1", st.port, st.db, u.Login, "pw1", "RC" & db.Unique("c"), "1"))
+        Assert.True(signIn.Join(1000))
+        Assert.Contains(shown, Function(s) s.Contains("53111"))
+    End Sub
+
+    ''' <summary>The errors the facade shows (frmPub_EchoError) while act runs, each closed as it comes up.</summary>
+    Private Shared Function ErrorsShown(act As Action) As List(Of String)
         Dim shown As New List(Of String)
         Dim t As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler t.Tick,
@@ -181,11 +189,42 @@ Public Class AddinTests
                 Next
             End Sub
         t.Start()
-        Dim launcher As ESClientAuto.IConnect = New ESClientAuto.Connect()
-        launcher.DealWi("127.0.0.1", st.port, st.db, u.Login, "pw1", "RC" & db.Unique("c"), "1")
+        act()
         t.Dispose()
-        Assert.True(signIn.Join(1000))
-        Assert.Contains(shown, Function(s) s.Contains("53111"))
+        Return shown
+    End Function
+
+    ''' <summary>The client starts a new case through the add-in's operator, of a template whose workbook the designer
+    ''' saved and whose properties let the user create cases (as the designer grants them). The facade passes the
+    ''' template's right, and cESM.CaseNew copies the template's workbook as the case's file, which the add-in's operator
+    ''' names in the host's caption; CaseNew then stops at cESM's hidden case tables (their names are empty here), and the
+    ''' facade shows that error.</summary>
+    <Fact>
+    Public Sub ANewCaseRunsThroughTheAddinToCesmsHiddenCaseTables()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim connect = CType(addIn.Instance, Connect)
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("tmp") & ".xls")
+        Dim book = xl.Workbooks.Add()
+        book.Worksheets(1).Range("A1").Value = "Item"
+        book.SaveAs(file)
+        book.Close()
+        Dim st As CESTypeConnState
+        Dim client = SignIn(connect, st)
+        Dim table As Lorsario.Zenvaro.Core.ESRtTable = Nothing
+        Dim tmp = db.NewTemplate(st, table)
+        Dim repo As New cTmpRepo()
+        repo.Connect(st, "", "")
+        Assert.True(repo.SaveFile(tmp.RtId, file, ""), repo.ErrDescription)
+        Dim tp = repo.GetOne(tmp.RtId)
+        tp.Acl.Add(New cBOAci With {.AuthBy = 1, .UserId = st.loginInfo.userId, .R = True, .C = True})
+        Assert.True(repo.UpdateProp(tp, True, False, True, False), repo.ErrDescription)
+
+        Dim shown = ErrorsShown(Sub() CType(client.ExcelOpt, JalbeLiaOperator).NewCase(tmp.RtId, tmp.Name, False, "", False, False, "", Nothing, 0))
+        Assert.Contains("Error in cESM.CaseNew: Field 'rtid' not defined in table ''", Assert.Single(shown))
+        Dim kk = IO.Path.GetFileNameWithoutExtension(xl.Caption)
+        Dim caseFile = IO.Path.Combine(ES_Pub_Functions.DBHelper.GetKKWkDir(st, kk), xl.Caption)
+        Assert.Equal(IO.File.ReadAllBytes(file), IO.File.ReadAllBytes(caseFile))
     End Sub
 
     ''' <summary>The client signs the user out through the add-in's operator: the session ends (another user's or a closed
