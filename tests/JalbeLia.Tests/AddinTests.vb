@@ -222,6 +222,7 @@ Public Class AddinTests
 
         Dim shown = ErrorsShown(Sub() CType(client.ExcelOpt, JalbeLiaOperator).NewCase(tmp.RtId, tmp.Name, False, "", False, False, "", Nothing, 0))
         Assert.Contains("Error in cESM.CaseNew: Field 'rtid' not defined in table ''", Assert.Single(shown))
+        Assert.True(xl.ScreenUpdating)
         Dim kk = IO.Path.GetFileNameWithoutExtension(xl.Caption)
         Dim caseFile = IO.Path.Combine(ES_Pub_Functions.DBHelper.GetKKWkDir(st, kk), xl.Caption)
         Assert.Equal(IO.File.ReadAllBytes(file), IO.File.ReadAllBytes(caseFile))
