@@ -121,7 +121,7 @@ namespace CLDBCommon.Tests
             Person("Dialect");
             Exec("INSERT INTO [Dialect] ([Id], [Name]) VALUES (1, N'Ann'), (2, NULL), (3, N'Cy')");
             IESRecordset rs = dba.ExecQuery("SELECT TOP 2 Id, isnull(Name, 'none') + '!' AS n, len(N'abc') AS l, getdate() AS d " +
-                "FROM dbo.Dialect WITH (NOLOCK) WHERE Id IN (SELECT TOP (2) Id FROM [Dialect] ORDER BY Id DESC) ORDER BY Id");
+                "FROM dbo.Dialect WITH (NOLOCK) WHERE Id IN (SELECT TOP (2) Id FROM [Dialect] (nolock) ORDER BY Id DESC) ORDER BY Id");
             Assert.Equal("", dba.errDescription);
             Assert.Equal(2, rs.rowCount);
             Assert.Equal("none!", rs.get_fieldsText("n"));
