@@ -230,21 +230,31 @@ namespace ObmeNix.Tests
         public void TodoSummary_CountsTheUsersWaitingWorkItemsByTask_AndDealingThemStopsAtTheHiddenTaskTables()
         {
             var u = site.NewUser("pw-3");
+            var other = site.NewUser("pw-3b");
             Lorsario.Zenvaro.Core.ESRtTable table = null;
             var t = site.NewTemplate(site.As(u), ref table);
             int tId = 70000 + t.ObjId;
             var dba = site.Dba();
             EsDatabase.Exec(dba, "insert into ES_WfTask (TId, RtId, PId, TType, TName, DelFlag) values (" + tId + ", '" + t.RtId + "', 1, 0, 'Approve', 0)");
-            EsDatabase.Exec(dba, "insert into ES_WorkItem (WiId, RcId, TId, State) values ('w" + tId + "a', 'r1', " + tId + ", 0), ('w" + tId + "b', 'r2', " + tId + ", 0), ('w" + tId + "c', 'r3', " + tId + ", 1)");
-            EsDatabase.Exec(dba, "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('w" + tId + "a', " + u.Id + ", 0), ('w" + tId + "b', " + u.Id + ", 1), ('w" + tId + "c', " + u.Id + ", 0)");
+            EsDatabase.Exec(dba, "insert into ES_WorkItem (WiId, RcId, TId, State, WiDesc) values ('w" + tId + "a', 'r1', " + tId + ", 0, 'order 1'), ('w" + tId + "b', 'r2', "
+                + tId + ", 0, 'order 2'), ('w" + tId + "c', 'r3', " + tId + ", 1, 'order 3'), ('w" + tId + "d', 'r4', " + tId + ", 0, 'order 4')");
+            EsDatabase.Exec(dba, "insert into ES_WiTodo (WiId, UserId, HaveRead) values ('w" + tId + "a', " + u.Id + ", 0), ('w" + tId + "b', " + u.Id + ", 1), ('w" + tId + "c', "
+                + u.Id + ", 0), ('w" + tId + "d', " + other.Id + ", 0)");
 
             site.Pages.LogIn(EsDatabase.AppDb, u.Id);
             string page = site.Pages.Get("M/TodoSummary");
             Assert.True(page.StartsWith("200"), page);
             Assert.Contains("Todolist?taskId=" + tId, page);
             Assert.Contains("Approve</a> <span class=\"num\">2</span>", page);
+            // The task's to-do list holds the user's two waiting items (xVBaseWiTasks), not the open one nor the other user's.
             page = site.Pages.Get("M/Todolist?taskId=" + tId + "&rtId=" + t.RtId);
             Assert.True(page.StartsWith("200") && page.Contains("-Approve</h1>"), page);
+            Assert.True(page.Contains("DoWi?wiId=w" + tId + "a\">order 1</a>") && page.Contains("DoWi?wiId=w" + tId + "b\">order 2</a>"), page);
+            Assert.DoesNotContain("w" + tId + "c", page);
+            Assert.DoesNotContain("w" + tId + "d", page);
+            // A search text reads the list through the task's to-do users (xVToUser): answered without an error.
+            var found = JObject.Parse(site.Pages.Get("M/GetPageOfTodoList?taskId=" + tId + "&pageNo=1&filter=order&rtId=" + t.RtId).Split(new[] { '\n' }, 2)[1]);
+            Assert.True((int)found["errCode"] == 0 && found["result"] == null, found.ToString());
             page = site.Pages.Get("M/WiProc?wiId=w" + tId + "a&rtId=" + t.RtId);
             Assert.True(page.StartsWith("200") && page.Contains("<table id=\"steps\">"), page);
 

@@ -30,7 +30,7 @@ namespace ObmeNix.Models
             AddField("preUserId", "", ESDataTypes.CES_DATETIME, "");
             AddField("taskStat", "", ESDataTypes.CES_INT, "");
             AddField("taskState", "", ESDataTypes.CES_CHAR, "");
-            AddField("title", "", ESDataTypes.CES_DATETIME, "");
+            AddField("title", "", ESDataTypes.CES_CHAR, "");
             AddField("rtId", "", ESDataTypes.CES_CHAR, "");
             AddField("rtName", "", ESDataTypes.CES_CHAR, "");
             AddField("boField", "", ESDataTypes.CES_CHAR, "");
@@ -117,7 +117,7 @@ namespace ObmeNix.Models
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(m_oSt);
             cTmp tmp = tmpRepo.GetOne(rtId);
-            string tableJoin = " xVBaseWiTasks aw " + FldNames(EnumFldPrefix.eFpShort);
+            string tableJoin = " xVBaseWiTasks aw";
             string fieldNames = " aw.wiId, aw.taskId, aw.userId";
             string filterxx = "";
             string filterIf = "";
@@ -163,9 +163,8 @@ namespace ObmeNix.Models
             else filterIf = filterIf + " aw.RRR_1 like '%" + filter + "%'";
 
             ///处理权限
-            string filterP = " and (aw.taskId=" + taskId + " or (1=1 and (xVToUser." + myConst.FLD_USERID_REAL_NAME + "='" + userId + joinx + "' or xVToUser." + myConst.FLD_USERNAME_REAL_NAME + "='all')))" +
-                             " and ((" + filterIf + " )) " +
-                             " order by aw.RRR_1";
+            string filterP = "1=1 and (aw.taskId=" + taskId + " or (1=1 and (xVToUser." + myConst.FLD_USERID_REAL_NAME + "='" + userId + joinx + "' or xVToUser." + myConst.FLD_USERNAME_REAL_NAME + "='all')))" +
+                             " and ((" + filterIf + " )) ";
 
             CLDBCommon.cESParams oPs = new CLDBCommon.cESParams();
 
@@ -173,7 +172,7 @@ namespace ObmeNix.Models
             try
             {
                 this.ReSetPageNo();
-                CLDBCommon.IESRecordset rs = this.GetRs(tableJoin, fieldNames, filterP, oPs,left_join,pageNo);
+                CLDBCommon.IESRecordset rs = this.GetRs(fieldNames, tableJoin + " left join " + left_join, filterP, oPs, "aw.RRR_1", pageNo);
                 if (ErrInfo.ErrDescription != "")
                 {
                     return false;

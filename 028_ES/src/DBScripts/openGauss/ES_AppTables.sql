@@ -4113,6 +4113,34 @@ left join ES_WfTask k on k.tid = w.tid
 left join ES_Tmp p on p.rtid = k.rtid
 where w.State = 0
 ;
+-- xVBaseWiTasks (ObmeNix's MbTodoList, the mobile to-do list M/Todolist): one row per waiting work item and to-do user;
+-- wfId is the task's workflow, preUserId the user who sent the item on (CreBy), title its description, the wfi* its
+-- workflow case's starter and start, stepEnterTime its creation, boKeyValue its case, dtEnd its deadline. The code
+-- names no source for shape, pTaskId, taskState, boField, wfiName, wfiEndTime, wfiProcPath and RRR_1 (a template's
+-- data field in the search); NULL here.
+create or replace view xVBaseWiTasks as
+select w.WiId, cast(null as varchar) as shape, k.PId as wfId, w.TId as taskId, cast(null as int) as pTaskId, t.UserId,
+    u.UserName, w.CreBy as preUserId, w.State as taskStat, cast(null as varchar) as taskState, w.WiDesc as title, k.RtId,
+    p.RtName, cast(null as varchar) as boField, f.PName as wfName, c.InitUser as wfInitiator, cast(null as varchar) as wfiName,
+    c.InitDate as wfiStartTime, cast(null as timestamp) as wfiEndTime, cast(null as varchar) as wfiProcPath,
+    w.CreDate as stepEnterTime, w.RcId as boKeyValue, w.DlDate as dtEnd, cast(null as varchar) as RRR_1
+from ES_WorkItem w
+join ES_WiTodo t on t.wiid = w.wiid
+left join ES_User u on u.userid = t.userid
+left join ES_WfTask k on k.tid = w.tid
+left join ES_Tmp p on p.rtid = k.rtid
+left join ES_WorkFlow f on f.pid = k.pid
+left join ES_WfCase c on c.piid = w.piid
+where w.State = 0
+;
+-- xVToUser (the search of MbTodoList, joined on taskId): each task's to-do users, those of its waiting work items.
+create or replace view xVToUser as
+select distinct w.TId as taskId, t.UserId, u.UserName
+from ES_WorkItem w
+join ES_WiTodo t on t.wiid = w.wiid
+left join ES_User u on u.userid = t.userid
+where w.State = 0
+;
 -- ES_v_WftUserRole (the users of a task given by role): the code names no source for RtId; NULL here.
 create or replace view ES_v_WftUserRole as
 select ur.UserId, ur.RoleId, r.BuiltInId, cast(null as varchar(20)) as RtId, u.AccState, u.DeptId
