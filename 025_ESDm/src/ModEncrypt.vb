@@ -4,16 +4,13 @@ Module ModEncrypt
     Public Const cstSessionInfoKey As String = "<SESSION_INFO_KEY>"
 
 
-    Private Declare Function Encrypt3 Lib "ESCApi_x64.dll" (ByVal message As String, ByVal cipher As String) As String
-    Private Declare Function Decrypt3 Lib "ESCApi_x64.dll" (ByVal message As String, ByVal cipher As String) As String
-
     Public Function EncryptMessage(ByVal message As String, ByVal key As String) As String
-        Return Encrypt3(message, key)
+        Return ES_Pub_Functions.DBHelper.Encrypt3(message, key)
     End Function
 
     Public Function DecryptMessage(ByVal cipher As String, ByVal key As String) As String
         Dim ReturnValue As String
-        ReturnValue = Decrypt3(cipher, key)
+        ReturnValue = ES_Pub_Functions.DBHelper.Decrypt3(cipher, key)
         Return ReturnValue
     End Function
 
