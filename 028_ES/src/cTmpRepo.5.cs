@@ -616,7 +616,7 @@ public partial class cTmpRepo : cBORepo
             // branch means changing this count, or the parameters no longer line up.
             for (int i = 0; i < 12; i++)
             {
-                DBHelper.SetCol(ref p, "rtId" + i.ToString(), x.RtId, CLDBCommon.ESDataTypes.SqlInt);
+                DBHelper.SetCol(ref p, "rtId" + i.ToString(), x.RtId, CLDBCommon.ESDataTypes.esString);
             }
 
             rs = m_oDba.ExecQuery(sql, p);
