@@ -453,7 +453,7 @@ ErrorHandler:
 			descript = descriptXml.OuterXml
 			' The whole Description element, including the dependency specs and actor names, is
 			' written as one encrypted line.
-			encryptStr = ModEncrypt.EncryptMessage(descript, "YOUR_KEY")
+			encryptStr = ModEncrypt.EncryptMessage(descript, "企业智能化工作平台的企业")
 			
 			' This uses file number 1, which must not already be open elsewhere when the line
 			' runs.
