@@ -37,7 +37,7 @@ Partial Public Class CveltaVia
         g_oEMnew.Connect(conn, "", "")
         Dim repo As New ESUserRepo()
         repo.Connect(conn, "", "")
-        goUser = repo.GetOne(conn.loginInfo.userId)
+        goUser = repo.GetOne(conn.loginInfo.userId, withSysRole:=True)
         Dim safe As New ESGlobalSafeRepo()
         safe.Connect(conn, "", "")
         g_oAclRule = safe.GetAclRule()
