@@ -349,8 +349,8 @@ Friend Module GraphicConst
     Friend Const Res_Common As String = ""
 End Module
 
-''' <summary>The attribute names of a template's export XML that the template import reads (frmDgn_TmpImport), the core's own
-''' names for them (cTmpRepo reads LockDts, LockDeleteDts … under these names).</summary>
+''' <summary>The attribute names of a template's export XML that the template import reads (frmDgn_TmpImport), as the core's
+''' writers name them (cTmp.ToXml's TmpProp: rtNo, LockDts …; ESRtTable.ToXml's and ESDBView.ToXml's Name).</summary>
 Friend NotInheritable Class CESEnum_xmlAttr
     Public Const IfLockByExp As String = "IfLockByExp"
     Public Const IfLockDeleteByExp As String = "IfLockDeleteByExp"
@@ -361,15 +361,15 @@ Friend NotInheritable Class CESEnum_xmlAttr
     Public Const LockDts As String = "LockDts"
     Public Const LockExpText As String = "LockExpText"
     Public Const LockJoinCond As String = "LockJoinCond"
-    Public Const NO As String = "NO"
+    Public Const NO As String = "rtNo"
     Public Const Name As String = "Name"
-    Public Const RtTableName As String = "RtTableName"
-    Public Const ViewName As String = "ViewName"
+    Public Const RtTableName As String = "Name"
+    Public Const ViewName As String = "Name"
     Public Const id As String = "id"
 End Class
 
 ''' <summary>The template import's XPath to a child element by its Name (frmDgn_TmpImport closes it with the name and "']"):
-''' a table under ESRtTables (the core's ESRtTable.ToXml writes Table Name=…), a domain under a table.</summary>
+''' a table under Tables (the core's ESRtTable.ToXml writes Table Name=…), a domain under a table.</summary>
 Friend Module TmpImportConst
     Friend Const System_Renamed As String = "*[@Name='"
 End Module

@@ -92,29 +92,29 @@ Partial Friend Class frmDgn_TmpImport
 		grdDepend.RowCount = 0
 		iCount = 0
 		' The first child of the root is always the main template and fills the text boxes. Every
-		' later child becomes a checked row in grdDepend. A child without an ESRtTable element
+		' later child becomes a checked row in grdDepend. A child without a TmpProp element
 		' makes GetAttribute fail, which lands in the handler.
 		For	Each oNode In m_oRoot.ChildNodes
-			oNode1 = oNode.SelectSingleNode("ESRtTable")
+			oNode1 = oNode.SelectSingleNode("TmpProp")
             oNodeAttr = oNode1
 			
 			iCount = iCount + 1
 			If iCount = 1 Then
-				txtRepName.Text = oNodeAttr.GetAttribute("Name")
-				txtRepNo.Text = oNodeAttr.GetAttribute("NO")
+				txtRepName.Text = oNodeAttr.GetAttribute("rtName")
+				txtRepNo.Text = oNodeAttr.GetAttribute("rtNo")
 			Else
 				grdDepend.RowCount = grdDepend.RowCount + 1
-				grdDepend.SetRow(grdDepend.RowCount - 1, True, oNodeAttr.GetAttribute("NO"), oNodeAttr.GetAttribute("Name"))
+				grdDepend.SetRow(grdDepend.RowCount - 1, True, oNodeAttr.GetAttribute("rtNo"), oNodeAttr.GetAttribute("rtName"))
 			End If
 			oNodeAttr = Nothing
 			' The Word flag is taken only from the main template and decides which import path
 			' every later step uses.
-			If iCount = 1 Then m_bWordTmp = (oNode.HasAttribute("WordTmp") AndAlso CBool(oNode.GetAttribute("WordTmp")))
+			If iCount = 1 Then m_bWordTmp = (oNode.HasAttribute("type") AndAlso CBool(oNode.GetAttribute("type")))
 		Next 
-		' Data import is offered only when the root carries SubExist with a true value. A missing
+		' Data import is offered only when the root carries exportData with a true value. A missing
 		' attribute disables it.
-		If Not m_oRoot.Attributes.GetNamedItem("SubExist") Is Nothing Then
-			chkImportData.Enabled = CBool(m_oRoot.GetAttribute("SubExist"))
+		If Not m_oRoot.Attributes.GetNamedItem("exportData") Is Nothing Then
+			chkImportData.Enabled = CBool(m_oRoot.GetAttribute("exportData"))
 		Else
 			chkImportData.Enabled = False
 		End If
@@ -227,8 +227,9 @@ L1:
 		If m_bWordTmp = False Then
 			sRepName = txtRepName.Text
 			' Numbers and names are joined as pairs. For example, main A01/Order with dependent
-			' B02/Line gives sRepNo "A01|Order|B02.Line" and sRepName "Order.Line".
-			sRepNo = txtRepNo.Text & "|" & txtRepName.Text
+			' B02/Line gives the lines cTmpRepo.checkUnique_No and checkUnique_Name read: sRepNo
+			' "A01<LF>Order<CRLF>B02<LF>Line" and sRepName "Order<CRLF>Line".
+			sRepNo = txtRepNo.Text & vbLf & txtRepName.Text
 		End If
 		Dim i As Integer
 		For i = 0 To grdDepend.RowCount - 1
@@ -244,8 +245,8 @@ L1:
 				
 				Call AppItemToList(sSubRtno, m_sTmpNos, ".", False)
 				
-				sRepName = sRepName & "." & grdDepend.Text(i, 2)
-				sRepNo = sRepNo & "|" & sSubRtno & "." & grdDepend.Text(i, 2)
+				sRepName = sRepName & vbCrLf & grdDepend.Text(i, 2)
+				sRepNo = sRepNo & vbCrLf & sSubRtno & vbLf & grdDepend.Text(i, 2)
 			End If
 		Next 
 		'图档组验证
@@ -328,17 +329,17 @@ L0:
 			iCount = iCount + 1
 			If iCount <> 1 Then
 				For i = 0 To grdDepend.RowCount - 1
-					If grdDepend.Text(i, 2) = oTmpNode.GetAttribute("NO") Then
+					If grdDepend.Text(i, 2) = oTmpNode.GetAttribute("name") Then
 						If grdDepend.Checked(i) Then
 							The_Count = The_Count + 1
 							If The_Count = 1 Then AddImportResult(ResourceControl.LoadResString(33508))
-							AddImportResult(ResourceControl.LoadResString(33509) & CStr(The_Count) & ResourceControl.LoadResString(33510) & CStr(oTmpNode.GetAttribute("Name")))
+							AddImportResult(ResourceControl.LoadResString(33509) & CStr(The_Count) & ResourceControl.LoadResString(33510) & CStr(oTmpNode.GetAttribute("name")))
 							
-							oTmpNode1 = oTmpNode.SelectSingleNode("ESRtTable")
+							oTmpNode1 = oTmpNode.SelectSingleNode("TmpProp")
 							' The number in grid column 1, which the user may have edited,
 							' replaces the exported number before the template is saved.
-							oTmpNode1.SetAttribute("NO", grdDepend.Text(i, 1))
-							If getNodeAttr(oTmpNode, "WordTmp", "") = "1" Then
+							oTmpNode1.SetAttribute("rtNo", grdDepend.Text(i, 1))
+							If getNodeAttr(oTmpNode, "type", "") = "1" Then
 								sTmpId = ImportTmpFileWord(oTmpNode)
 							Else
 								sTmpId = ImportTmpFile(oTmpNode, True)
@@ -360,8 +361,8 @@ L0:
 		' Only the first child is processed (Exit For). Its number always comes from txtRepNo, not
 		' from the file.
 		For	Each oTmpNode In m_oRoot.ChildNodes
-			oTmpNode1 = oTmpNode.SelectSingleNode("ESRtTable")
-			oTmpNode1.SetAttribute("NO", txtRepNo.Text)
+			oTmpNode1 = oTmpNode.SelectSingleNode("TmpProp")
+			oTmpNode1.SetAttribute("rtNo", txtRepNo.Text)
 			If m_bWordTmp Then
 				sTmpId = ImportTmpFileWord(oTmpNode)
 			Else
@@ -369,7 +370,7 @@ L0:
 				Call ImportPrintProp(sTmpId, oTmpNode)
 			End If
 			
-			Dim sRtName As String = oTmpNode1.GetAttribute("Name")
+			Dim sRtName As String = oTmpNode1.GetAttribute("rtName")
 			If Not m_bWordTmp Then Call SaveInReccent(sTmpId, sRtName)
 			m_sRtId = sTmpId
 			m_sRtName = sRtName
@@ -389,7 +390,7 @@ L0:
 		' Views of all templates are imported, checked or not. A view is matched by name and
 		' updated, or created when absent. Failures are collected and the loop goes on.
 		For	Each oTmpNode In m_oRoot.ChildNodes
-			oTmpNode1 = oTmpNode.SelectSingleNode("ESDBViews")
+			oTmpNode1 = oTmpNode.SelectSingleNode("Views")
 			If oTmpNode1 Is Nothing Then Continue For
 			For	Each oTmpNode2 In oTmpNode1.ChildNodes
 				oDBView = oViewRepo.GetOne(oTmpNode2.GetAttribute(CStr(CESEnum_xmlAttr.ViewName)))
@@ -408,7 +409,7 @@ L0:
 			iCount = iCount + 1
 			If iCount > 1 Then
 				For i = 0 To grdDepend.RowCount - 1
-					If grdDepend.Text(i, 2) = oTmpNode.GetAttribute("NO") AndAlso grdDepend.Checked(i) Then
+					If grdDepend.Text(i, 2) = oTmpNode.GetAttribute("name") AndAlso grdDepend.Checked(i) Then
 						bImported = True
 						Exit For
 					End If
@@ -454,7 +455,7 @@ L0:
 	
 	Private Sub ImportWordParamStd(ByVal oNode As System.Xml.XmlElement)
 		Dim oTmpId As String = oNode.GetAttribute("TmpId")
-		Dim oRtName As String = oNode.GetAttribute("Name")
+		Dim oRtName As String = oNode.GetAttribute("name")
 		Dim oRtRepo As New ESTmpWordRepo
 		Dim oRt As ESTmpWord
 		Call oRtRepo.Connect(g_newConnState, "", "")
@@ -468,7 +469,7 @@ L0:
 	
 	Private Sub ImportWordFldStd(ByVal oNode As System.Xml.XmlElement)
 		Dim oTmpId As String = oNode.GetAttribute("TmpId")
-		Dim oRtName As String = oNode.GetAttribute("Name")
+		Dim oRtName As String = oNode.GetAttribute("name")
 		Dim oType As New CESType_FilterTable
 		oType.rtId = oTmpId
 		Dim oRtRepo As New ESDBTableWordRepo
@@ -493,7 +494,7 @@ L0:
 		If chkImportData.Checked Then
 			' The file is "<Name>标准自动编号.txt" in the export folder and is read only when data
 			' import is checked.
-			sImportFile = m_sFolder & ModPubFunc.ReplaceFileName(oNode.GetAttribute("Name")) & "标准自动编号.txt"
+			sImportFile = m_sFolder & ModPubFunc.ReplaceFileName(oNode.GetAttribute("name")) & "标准自动编号.txt"
 			If My.Computer.FileSystem.FileExists(sImportFile) Then
 				Dim oAutoIds As System.Xml.XmlNodeList
 				Dim oAutoId As System.Xml.XmlElement
@@ -527,7 +528,7 @@ L0:
 	
 	Private Function ImportTmpLockExp(ByRef node As System.Xml.XmlElement) As Boolean
 		Dim oTmpNode As System.Xml.XmlElement
-		oTmpNode = node.SelectSingleNode("ESRtTable") '设置【受控】锁定
+		oTmpNode = node.SelectSingleNode("TmpProp") '设置【受控】锁定
 		Dim sNo As String
 		'取出锁定节点的属性
 		Dim oTmpRepo As New cTmpRepo
@@ -591,7 +592,7 @@ L0:
 		Dim sINo As String
 		sTmpId = tmpNode.GetAttribute("TmpId")
 		sINo = tmpNode.GetAttribute("NO")
-		oTmpNode1 = tmpNode.SelectSingleNode("ESRtTables")
+		oTmpNode1 = tmpNode.SelectSingleNode("Tables")
 		If oTmpNode1 IsNot Nothing AndAlso oTmpNode1.HasChildNodes Then
 			iTmp = 0
 			Call oRtRepo.Connect(g_newConnState, "", "")
@@ -636,7 +637,7 @@ L2:
 		On Error GoTo L2
 		Dim oTmpNode As System.Xml.XmlElement
 		Dim oRegRepo As cRuleBaseRepo
-		oTmpNode = tmpNode.SelectSingleNode("cRuleBases")
+		oTmpNode = tmpNode.SelectSingleNode("Rules")
 		oRegRepo = New cRuleBaseRepo
 		If oTmpNode IsNot Nothing AndAlso oTmpNode.HasChildNodes Then
 			Dim sTmpId As String = tmpNode.GetAttribute("TmpId")
@@ -669,15 +670,15 @@ L2:
 
 	Private Function ImportWorkFlow(ByRef tmpNode As System.Xml.XmlElement) As Boolean
 		On Error GoTo L1
-		' A template without ExistsWorkflow counts as success. Err.Raise below routes to L1, which
+		' A template without hasWf counts as success. Err.Raise below routes to L1, which
 		' returns False and records the message.
 		ImportWorkFlow = True
 		Dim bWorkflow As Boolean
-		bWorkflow = (tmpNode.HasAttribute("ExistsWorkflow") AndAlso CBool(tmpNode.GetAttribute("ExistsWorkflow")))
+		bWorkflow = (tmpNode.HasAttribute("hasWf") AndAlso CBool(tmpNode.GetAttribute("hasWf")))
 		If Not bWorkflow Then Exit Function
 		Dim oNode1 As System.Xml.XmlElement
 		Dim sTmpId, sTmpNO As String
-		oNode1 = tmpNode.SelectSingleNode("cWorkflows")
+		oNode1 = tmpNode.SelectSingleNode("workFlow")
 		sTmpId = tmpNode.GetAttribute("TmpId")
 		sTmpNO = tmpNode.GetAttribute("NO")
 		
@@ -711,12 +712,12 @@ L1:
 			Dim oRtTables As ESRtTables
 			Dim sMainNo As String
 
-			oTmpNode = tmpNode.SelectSingleNode("ESLikeMbs")
-			' Having no ESLikeMbs children counts as success.
+			oTmpNode = tmpNode.SelectSingleNode("MbModule")
+			' Having no MbModule children counts as success.
 			If oTmpNode Is Nothing OrElse Not oTmpNode.HasChildNodes Then Return True
 			Dim oLikeMbs As New ESMbCore.EsMbFuncs(g_newConnState, "")
 
-			sMainNo = tmpNode.GetAttribute("NO")
+			sMainNo = tmpNode.GetAttribute("TmpId")
 			If String.IsNullOrEmpty(sMainNo) Then
 				m_sErrText = m_sErrText & ResourceControl.LoadResString(52969, "") & ResourceControl.LoadResString(52970, "") & vbCr
 				Throw New Exception(m_sErrText)
@@ -770,17 +771,17 @@ L1:
 		oRtTables = New ESRtTables
 		oRtTableRepo = New ESRtTableRepo
 		On Error GoTo L1
-		oTmpNode1 = node.SelectSingleNode("ESRtTable")
-		' The template definition is read from "<Name>.xml" next to the export file. If that file
+		oTmpNode1 = node.SelectSingleNode("TmpProp")
+		' The template's workbook is read from "<rtName>.<its format's extension>" next to the export file. If that file
 		' is missing, only a message is shown and "" is returned.
-		sFileName = m_sFolder & ModPubFunc.ReplaceFileName(oTmpNode1.GetAttribute("Name")) & ".xml"
+		sFileName = m_sFolder & ModPubFunc.ReplaceFileName(oTmpNode1.GetAttribute("rtName")) & "." & ModPubFunc.GetExp(CInt(oTmpNode1.GetAttribute("fileFormat")))
 		
 		If Not My.Computer.FileSystem.FileExists(sFileName) Then
 			Call EchoMsg(ErrorControl.GetErrMsg(ResourceControl.LoadResString(28729), sFileName), True)
 			GoTo L0
 		End If
 		Call oTmpRepo.Connect(g_newConnState, "", "")
-		oTmp = oTmpRepo.GetOne(oTmpNode1.GetAttribute("NO"), CESEnum_KeyName.No, False)
+		oTmp = oTmpRepo.GetOne(oTmpNode1.GetAttribute("rtNo"), CESEnum_KeyName.No, False)
 		' An unknown number means a new template. m_bNewMainTmp is set only for the main template,
 		' and ShowAndReturn uses it to request authorization.
 		If oTmp Is Nothing Then
@@ -791,7 +792,7 @@ L1:
 		End If
 		
 		Dim sDesc As String = ""
-		If Not oTmpRepo.IsUnique(oTmp, oTmpNode1.GetAttribute("Name"), oTmpNode1.GetAttribute("NO"), sDesc) Then
+		If Not oTmpRepo.IsUnique(oTmp, oTmpNode1.GetAttribute("rtName"), oTmpNode1.GetAttribute("rtNo"), sDesc) Then
 			Call EchoMsg(sDesc, True)
 			GoTo L0
 		End If
@@ -800,7 +801,7 @@ L1:
 			m_sErrText = m_sErrText & ResourceControl.LoadResString(28729) & ResourceControl.LoadResString(28730) & oTmpRepo.ErrDescription & ResourceControl.LoadResString(28732)
 		Else
 			Call AddImportResult(ResourceControl.LoadResString(28744), ResourceControl.LoadResString(28745))
-			oTmpNode1 = node.SelectSingleNode("ESRtTables")
+			oTmpNode1 = node.SelectSingleNode("bk")
 			If Not oTmpRepo.SaveFile(oTmp.RtId, sFileName, oTmpNode1.OuterXml, oTmp.FileFormat) Then
 				m_sErrText = m_sErrText & ResourceControl.LoadResString(28747) & ResourceControl.LoadResString(28748) & oTmpRepo.ErrDescription & ResourceControl.LoadResString(28750)
 			Else
@@ -811,7 +812,7 @@ L1:
 				If oRtTables Is Nothing Then
 					Err.Raise(oRtTableRepo.ErrNumber, , oRtTableRepo.ErrDescription)
 				End If
-				oTmpNode1 = node.SelectSingleNode("ESRtTables")
+				oTmpNode1 = node.SelectSingleNode("Tables")
 				' With the checkbox on, existing tables that the export does not define are
 				' deleted before the import.
 				If chkDelTab.CheckState = CheckState.Checked Then
@@ -920,13 +921,13 @@ L1:
 	End Function
 	
 	Private Sub ImportPrintProp(ByVal rtId As String, ByRef node As System.Xml.XmlElement)
-		If node.SelectSingleNode("ESSheetProp") Is Nothing Then Exit Sub
+		If node.SelectSingleNode("RTSheetProp") Is Nothing Then Exit Sub
 		Dim oSheetProp As ESSheetPropRepo
 		oSheetProp = New ESSheetPropRepo
 		
 		Call oSheetProp.Connect(g_newConnState, "", "")
 		Call oSheetProp.Init(rtId, 0)
-		If Not oSheetProp.Save(node.SelectSingleNode("ESSheetProp").OuterXml, False) Then
+		If Not oSheetProp.Save(node.SelectSingleNode("RTSheetProp").OuterXml, False) Then
 			m_sErrText = m_sErrText & ResourceControl.LoadResString(28933, ResourceControl.LoadResString(28935)) & ")失败,结果为：" & oSheetProp.ErrDescription & vbCr
 		End If
 	End Sub
@@ -947,8 +948,8 @@ L1:
 		oRtTables = New ESRtTables
 		oRtTableRepo = New ESRtTableRepo
 		On Error GoTo L1
-		oTmpNode1 = node.SelectSingleNode("ESRtTable")
-		sFileName = m_sFolder & ModPubFunc.ReplaceFileName(oTmpNode1.GetAttribute("Name")) & ".xml"
+		oTmpNode1 = node.SelectSingleNode("TmpProp")
+		sFileName = m_sFolder & ModPubFunc.ReplaceFileName(oTmpNode1.GetAttribute("rtName")) & ".doc"
 		
 		If Not My.Computer.FileSystem.FileExists(sFileName) Then
 			Call EchoMsg(ErrorControl.GetErrMsg(ResourceControl.LoadResString(37537), sFileName), True)
@@ -956,7 +957,7 @@ L1:
 		End If
 		Call oTmpRepo.Connect(g_newConnState, "", "")
 		'FromXml中会调整保持与固定编号一致
-		oTmp = oTmpRepo.GetOne(oTmpNode1.GetAttribute("NO"), CESEnum_KeyName.No, False, "", False)
+		oTmp = oTmpRepo.GetOne(oTmpNode1.GetAttribute("rtNo"), CESEnum_KeyName.No, False, "", False)
 		Dim bUniqueName As Boolean
 		If oTmp Is Nothing Then
 			m_bNewMainTmp = True '标记是否新增了主图档
@@ -964,12 +965,12 @@ L1:
 			oTmp = New ESTmpWord
 		End If
 		Dim sDesc As String = ""
-		Call oTmpRepo.isUnique(oTmpNode1.GetAttribute("NO"), oTmpNode1.GetAttribute("Name"), bUniqueName, bUnique, oTmp.RtId)
+		Call oTmpRepo.isUnique(oTmpNode1.GetAttribute("rtNo"), oTmpNode1.GetAttribute("rtName"), bUniqueName, bUnique, oTmp.RtId)
 		' A name clash is reported before a number clash. Either one returns "".
 		If Not bUniqueName Then
-			Call EchoMsg(ErrorControl.GetErrMsg(ResourceControl.LoadResString(37540), oTmpNode1.GetAttribute("Name")), True) : GoTo L0
+			Call EchoMsg(ErrorControl.GetErrMsg(ResourceControl.LoadResString(37540), oTmpNode1.GetAttribute("rtName")), True) : GoTo L0
 		ElseIf Not bUnique Then
-			Call EchoMsg(ErrorControl.GetErrMsg(ResourceControl.LoadResString(37541), oTmpNode1.GetAttribute("NO")), True) : GoTo L0
+			Call EchoMsg(ErrorControl.GetErrMsg(ResourceControl.LoadResString(37541), oTmpNode1.GetAttribute("rtNo")), True) : GoTo L0
 		End If
 		
 		If Not oTmpRepo.FromXml(node, oTmp, sFileName) Then
@@ -983,7 +984,7 @@ L1:
 			If oRtTables Is Nothing Then
 				Err.Raise(oRtTableRepo.ErrNumber, , oRtTableRepo.ErrDescription)
 			End If
-			oTmpNode1 = node.SelectSingleNode("ESRtTables")
+			oTmpNode1 = node.SelectSingleNode("Tables")
 			If chkDelTab.CheckState = CheckState.Checked Then
 				For i = 0 To oRtTables.Count - 1
 					oRtTable = oRtTables.Item(i)

@@ -34,18 +34,16 @@ Public Class TemplateExportTests
     End Sub
 
     ''' <summary>Exporting a template writes its workbook and its spec (the core's, encrypted by ESDm's ModEncrypt) into a
-    ''' folder of its name; the import decrypts that spec and stops where it reads another version's spec (its template
-    ''' element ESRtTable, which this version's export doesn't write).</summary>
+    ''' folder of its name (the administrator's template list: the user as the facade loads it); once the template is
+    ''' deleted, the import of that spec (picked, OK) makes it again: its number and name, its workbook, its table with its
+    ''' fields, its rule and its workflow.</summary>
     <Fact>
-    Public Sub ExportWritesTheTemplateAndTheImportStopsAtAnotherVersionsSpec()
+    Public Sub ExportedTemplateIsImportedBackAfterItsDeletion()
         Dim admin As ESUser = db.NewUserInRole("Pw-12345", "Administrators")
         Dim st As CESTypeConnState = db.As(admin)
+        ' The facade made and started on the signed-in user's connection, as the add-in's outerLogin does.
         gModule.g_newConnState = st
-        Dim users As New ESUserRepo()
-        users.Connect(st, "", "")
-        gModule.goUser = users.GetOne(admin.Id, Nothing, True)
-        gModule.g_oEMnew = New cESM()
-        gModule.g_oEMnew.Connect(st, "", "")
+        Call New CveltaVia(Nothing).Init(st, "", "", 0, 0, "", False, 1, New AddinOperator())
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(st, table)
         ' The template's workbook, as the designer's save stores it.
@@ -55,6 +53,15 @@ Public Class TemplateExportTests
         Dim tmpRepo As New cTmpRepo()
         tmpRepo.Connect(st, "", "")
         Assert.True(tmpRepo.SaveFile(tmp.RtId, book, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+        ' A rule and a workflow of one task, as the rule dialog and the workflow designer save them.
+        Dim rules As New cRuleInsDTRepo()
+        rules.Connect(st, "", "")
+        Assert.True(rules.Add(New cRuleInsDT With {.RtId = tmp.RtId, .RuleName = "Stamp", .Op = "1", .RuleType = ESBasic.RuleConfigExp.Enum_RuleType.eRuleUser}), rules.ErrDescription)
+        Dim wf As New cWorkflow With {.RtId = tmp.RtId, .PName = "Approval", .Enable = True}
+        wf.AddTask(New cWfTask With {.TType = cWfTask.LaunchTaskMode, .TName = "Fill in"})
+        Dim wfRepo As New cWorkflowRepo()
+        wfRepo.Connect(st, "", "")
+        Assert.True(wfRepo.Save(wf), wfRepo.ErrDescription)
 
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("export")), seen As New List(Of String)
         Dim export As New frmDgn_TmpExport()
@@ -64,14 +71,53 @@ Public Class TemplateExportTests
         Assert.Equal({"MessageBoxForm"}, seen)
         Dim folder As String = IO.Path.Combine(dir, tmp.Name)
         Assert.Equal(bytes, IO.File.ReadAllBytes(IO.Path.Combine(folder, tmp.Name & ".xlsx")))
-        Dim spec As String = IO.Path.Combine(folder, tmp.Name & ".xml")
 
+        ' Deleted as the template opener deletes a template.
+        Assert.True(gModule.g_oEMnew.DelTmpData(tmp.RtId), gModule.g_oEMnew.ErrDescription)
+        Assert.True(tmpRepo.Delete(tmp.RtId), tmpRepo.ErrDescription)
         seen.Clear()
         Dim import As New frmDgn_TmpImport()
         Dim result As DialogResult
-        Drive(import, Sub() result = import.ShowAndReturn(path:=spec), Sub() Return, seen)
-        ' The spec was decrypted (an undecrypted one is no XML: "Root element is missing"); its template element isn't there.
-        Assert.Equal({"frmPub_EchoError: Object reference not set to an instance of an object"}, seen)
-        Assert.Equal(DialogResult.Cancel, result)
+        Dim failed As String = Nothing
+        Drive(import, Sub() result = import.ShowAndReturn(path:=IO.Path.Combine(folder, tmp.Name & ".xml").Replace("/", "\")),
+              Sub()
+                  CType(import.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                  failed = import.Controls.Find("txtErr", True).Single().Text
+              End Sub, seen)
+        ' Its closing message only, and no step failed (the dialog's error page).
+        Assert.True(seen.SequenceEqual({"MessageBoxForm"}), String.Join(" ## ", seen))
+        Assert.Equal("", failed)
+        Assert.Equal(DialogResult.OK, result)
+        Dim back As cTmp = tmpRepo.GetOne(tmp.No, CESEnum_KeyName.No, False)
+        Assert.True(back IsNot Nothing, tmpRepo.ErrDescription)
+        Assert.Equal(tmp.Name, back.Name)
+        Dim path As String = ""
+        Assert.True(tmpRepo.GetTmpFile(back.RtId, path, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+        Assert.Equal(bytes, IO.File.ReadAllBytes(path))
+        Dim tables As New ESRtTableRepo()
+        tables.Connect(st, "", "")
+        Dim imported As ESRtTable = tables.GetAll(back.RtId).Item(table.Name)
+        Assert.True(imported.Created)
+        Assert.Equal({"Item"}, imported.Fields.Cast(Of ESRtField).Select(Function(f) f.Name))
+        Dim filter As New CESType_FilterRule With {.rtIds = back.RtId}
+        Dim ruleRepo As New cRuleBaseRepo()
+        ruleRepo.Connect(st, "", "")
+        Assert.Equal({"Stamp"}, ruleRepo.GetAll(filter).Cast(Of cRuleBase).Select(Function(r) r.RuleName))
+        Dim wfBack As cWorkflow = wfRepo.GetOne(back.RtId)
+        Assert.Equal("Approval", wfBack.PName)
+        Assert.Equal({"Fill in"}, wfBack.Tasks.Cast(Of cWfTask).Select(Function(t) t.TName))
+    End Sub
+End Class
+
+''' <summary>The add-in's operator as the facade holds it (g_oOperator), whose Host is the signed-in desktop client: told to
+''' read the globals again (the recent templates) after an import.</summary>
+Public Class AddinOperator
+    Public ReadOnly Property Host As AddinOperator
+        Get
+            Return Me
+        End Get
+    End Property
+
+    Public Sub UpdateGlobalVariable()
     End Sub
 End Class
