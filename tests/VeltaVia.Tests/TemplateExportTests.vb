@@ -1,0 +1,123 @@
+''' <summary>Template export and import (the template opener's Export and Import: PubSelectFunc.ExportTmps' dialog
+''' frmDgn_TmpExport, ImportTmps' frmDgn_TmpImport) on a saved template, as a signed-in administrator.</summary>
+<Collection("ES database")>
+Public Class TemplateExportTests
+    Private ReadOnly db As EsDatabase
+
+    Public Sub New(db As EsDatabase)
+        Me.db = db
+    End Sub
+
+    ''' <summary>Shows dlg through show; once it is up, act drives it, and it closes. Each other window that opens meanwhile
+    ''' (a message, an error) waits until it is answered: it is closed, its kind and error text kept in seen.</summary>
+    Private Shared Sub Drive(dlg As Form, show As Action, act As Action, seen As List(Of String))
+        Dim t As New Timer() With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot dlg).ToList()
+                                   seen.Add(String.Join(": ", {f.GetType().Name}.Concat(f.Controls.Find("txtDesc", True).Select(Function(c) c.Text))))
+                                   f.Close()
+                               Next
+                           End Sub
+        AddHandler dlg.Shown, Sub()
+                                  Try
+                                      act()
+                                  Finally
+                                      dlg.Close()
+                                  End Try
+                              End Sub
+        t.Start()
+        Try
+            show()
+        Finally
+            t.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>Exporting a template writes its workbook and its spec (the core's, encrypted by ESDm's ModEncrypt) into a
+    ''' folder of its name (the administrator's template list: the user as the facade loads it); once the template is
+    ''' deleted, the import of that spec (picked, OK) makes it again: its number and name, its workbook, its table with its
+    ''' fields, its rule and its workflow.</summary>
+    <Fact>
+    Public Sub ExportedTemplateIsImportedBackAfterItsDeletion()
+        Dim admin As ESUser = db.NewUserInRole("Pw-12345", "Administrators")
+        Dim st As CESTypeConnState = db.As(admin)
+        ' The facade made and started on the signed-in user's connection, as the add-in's outerLogin does.
+        gModule.g_newConnState = st
+        Call New CveltaVia(Nothing).Init(st, "", "", 0, 0, "", False, 1, New AddinOperator())
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        ' The template's workbook, as the designer's save stores it.
+        Dim bytes As Byte() = {80, 75, 5, 6, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0}
+        Dim book As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("book") & ".xlsx")
+        IO.File.WriteAllBytes(book, bytes)
+        Dim tmpRepo As New cTmpRepo()
+        tmpRepo.Connect(st, "", "")
+        Assert.True(tmpRepo.SaveFile(tmp.RtId, book, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+        ' A rule and a workflow of one task, as the rule dialog and the workflow designer save them.
+        Dim rules As New cRuleInsDTRepo()
+        rules.Connect(st, "", "")
+        Assert.True(rules.Add(New cRuleInsDT With {.RtId = tmp.RtId, .RuleName = "Stamp", .Op = "1", .RuleType = ESBasic.RuleConfigExp.Enum_RuleType.eRuleUser}), rules.ErrDescription)
+        Dim wf As New cWorkflow With {.RtId = tmp.RtId, .PName = "Approval", .Enable = True}
+        wf.AddTask(New cWfTask With {.TType = cWfTask.LaunchTaskMode, .TName = "Fill in"})
+        Dim wfRepo As New cWorkflowRepo()
+        wfRepo.Connect(st, "", "")
+        Assert.True(wfRepo.Save(wf), wfRepo.ErrDescription)
+
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("export")), seen As New List(Of String)
+        Dim export As New frmDgn_TmpExport()
+        Drive(export, Sub() export.ShowAndReturn(tmp.RtId, dir),
+              Sub() CType(export.Controls.Find("cmdOk", True).Single(), Button).PerformClick(), seen)
+        ' Only the export's closing message (its text is the string table's 5400).
+        Assert.Equal({"MessageBoxForm"}, seen)
+        Dim folder As String = IO.Path.Combine(dir, tmp.Name)
+        Assert.Equal(bytes, IO.File.ReadAllBytes(IO.Path.Combine(folder, tmp.Name & ".xlsx")))
+
+        ' Deleted as the template opener deletes a template.
+        Assert.True(gModule.g_oEMnew.DelTmpData(tmp.RtId), gModule.g_oEMnew.ErrDescription)
+        Assert.True(tmpRepo.Delete(tmp.RtId), tmpRepo.ErrDescription)
+        seen.Clear()
+        Dim import As New frmDgn_TmpImport()
+        Dim result As DialogResult
+        Dim failed As String = Nothing
+        Drive(import, Sub() result = import.ShowAndReturn(path:=IO.Path.Combine(folder, tmp.Name & ".xml").Replace("/", "\")),
+              Sub()
+                  CType(import.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                  failed = import.Controls.Find("txtErr", True).Single().Text
+              End Sub, seen)
+        ' Its closing message only, and no step failed (the dialog's error page).
+        Assert.True(seen.SequenceEqual({"MessageBoxForm"}), String.Join(" ## ", seen))
+        Assert.Equal("", failed)
+        Assert.Equal(DialogResult.OK, result)
+        Dim back As cTmp = tmpRepo.GetOne(tmp.No, CESEnum_KeyName.No, False)
+        Assert.True(back IsNot Nothing, tmpRepo.ErrDescription)
+        Assert.Equal(tmp.Name, back.Name)
+        Dim path As String = ""
+        Assert.True(tmpRepo.GetTmpFile(back.RtId, path, "", CESEnum_fileFormat.Xlsx), tmpRepo.ErrDescription)
+        Assert.Equal(bytes, IO.File.ReadAllBytes(path))
+        Dim tables As New ESRtTableRepo()
+        tables.Connect(st, "", "")
+        Dim imported As ESRtTable = tables.GetAll(back.RtId).Item(table.Name)
+        Assert.True(imported.Created)
+        Assert.Equal({"Item"}, imported.Fields.Cast(Of ESRtField).Select(Function(f) f.Name))
+        Dim filter As New CESType_FilterRule With {.rtIds = back.RtId}
+        Dim ruleRepo As New cRuleBaseRepo()
+        ruleRepo.Connect(st, "", "")
+        Assert.Equal({"Stamp"}, ruleRepo.GetAll(filter).Cast(Of cRuleBase).Select(Function(r) r.RuleName))
+        Dim wfBack As cWorkflow = wfRepo.GetOne(back.RtId)
+        Assert.Equal("Approval", wfBack.PName)
+        Assert.Equal({"Fill in"}, wfBack.Tasks.Cast(Of cWfTask).Select(Function(t) t.TName))
+    End Sub
+End Class
+
+''' <summary>The add-in's operator as the facade holds it (g_oOperator), whose Host is the signed-in desktop client: told to
+''' read the globals again (the recent templates) after an import.</summary>
+Public Class AddinOperator
+    Public ReadOnly Property Host As AddinOperator
+        Get
+            Return Me
+        End Get
+    End Property
+
+    Public Sub UpdateGlobalVariable()
+    End Sub
+End Class
