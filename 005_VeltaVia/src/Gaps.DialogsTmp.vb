@@ -116,9 +116,10 @@ Partial Class frmDgn_Tables
     Private Const CMD_DELALLFLDS As String = "delete", TB_DELALLFIELDS As String = "delete"
 
     ''' <summary>The toolbar keys that the specs enable and this designer has no button for (adding tables and fields,
-    ''' the grouping and ordering commands) get hidden items, so that AdjustToolBar finds each key it names.</summary>
+    ''' the grouping and ordering commands) get hidden items, so that AdjustToolBar finds each key it names; so does the
+    ''' Edit key, whose state a table's selection reads (tv_AfterSelect: disabled, the table is read-only).</summary>
     Protected Overrides Sub OnLoad(e As EventArgs)
-        For Each key As String In {CMD_ADD_TBL, TB_LOADTABLE, TB_ADDFIELD, CMD_ADDFRMFLD, CMD_RECALL, CMD_DEFINE, CMD_SELECTFLD, CMD_ADDFLD, CMD_DELGSTARTFLD}
+        For Each key As String In {CMD_ADD_TBL, TB_LOADTABLE, TB_ADDFIELD, CMD_ADDFRMFLD, CMD_RECALL, CMD_DEFINE, CMD_SELECTFLD, CMD_ADDFLD, CMD_DELGSTARTFLD, Lan.Lookup("Edit")}
             tb.Items.Add(New ToolStripButton With {.Name = key, .Visible = False})
         Next
         MyBase.OnLoad(e)

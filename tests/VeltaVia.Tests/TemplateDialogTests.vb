@@ -83,7 +83,8 @@ Public Class TemplateDialogTests
     End Sub
 
     ''' <summary>The table designer (CMControl.ShowTables' dialog, frmDgn_Tables) on a saved template: its tree holds the
-    ''' template's table with its fields, and the tables' grid the table.</summary>
+    ''' template's table with its fields, and the tables' grid the table; the table selected, the fields' grid shows its
+    ''' fields under its name (the string table's 35615, a number, sets how much of the name the caption shows).</summary>
     <Fact>
     Public Sub TableDesignerListsTheTemplatesTablesAndFields()
         Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
@@ -91,7 +92,7 @@ Public Class TemplateDialogTests
         Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
 
         Dim dlg As New frmDgn_Tables()
-        Dim nodes As New List(Of String), rows As New List(Of String)
+        Dim nodes As New List(Of String), rows As New List(Of String), fields As New List(Of String), caption As String = ""
         AddHandler dlg.Shown, Sub()
                                   Dim walk As Action(Of TreeNodeCollection) = Sub(ns)
                                                                                   For Each n As TreeNode In ns
@@ -104,6 +105,14 @@ Public Class TemplateDialogTests
                                   For r As Integer = 0 To grd.RowCount - 1
                                       rows.Add(String.Join("|", grd.Rows(r).Cells.Cast(Of DataGridViewCell).Select(Function(c) CStr(c.Value))))
                                   Next
+                                  ' The table's node selected: its fields in the fields' grid, its name over them.
+                                  Dim tv As TreeView = CType(dlg.Controls.Find("tv", True).Single(), TreeView)
+                                  tv.SelectedNode = tv.Nodes.Cast(Of TreeNode).First(Function(n) n.Text = table.Name)
+                                  Dim flds As Ocx11.MyGrid = CType(dlg.Controls.Find("grdFld", True).Single(), Ocx11.MyGrid)
+                                  For r As Integer = 0 To flds.RowCount - 1
+                                      fields.Add(flds.Text(r, 1))
+                                  Next
+                                  caption = dlg.Controls.Find("lblTabName", True).Single().Text
                                   dlg.Close()
                               End Sub
         Dim watch As New DialogWatch()
@@ -114,6 +123,8 @@ Public Class TemplateDialogTests
         Assert.Contains("Item", nodes)
         Assert.Contains("Qty", nodes)
         Assert.True(rows.Single().Split("|"c).Contains(table.Name), rows.Single())
+        Assert.Equal({"Item", "Qty"}, fields.ToArray())
+        Assert.Equal("表名：[" & table.Name & "]", caption)
         Assert.False(changed)
     End Sub
 
