@@ -61,29 +61,58 @@ Public Class DesignerDialogTests
         Assert.EndsWith("(1)", userNode)
     End Sub
 
-    ''' <summary>The workflow designer saves its diagram into the template's workflow, and draws it again from there.</summary>
+    ''' <summary>Runs act, which opens a message box and waits in it; once the box is up (Application.Idle on this thread:
+    ''' the box's own loop has shown it and has nothing left to do) it is answered. Gives its caption, text and buttons,
+    ''' or Nothing when act opened no box.</summary>
+    Private Shared Function AnswerBox(act As Action, answer As DialogResult) As String
+        Dim seen As String = Nothing, thread As Threading.Thread = Threading.Thread.CurrentThread
+        Dim onIdle As EventHandler =
+            Sub()
+                If seen IsNot Nothing OrElse Threading.Thread.CurrentThread IsNot thread Then Return
+                Dim box As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
+                If box Is Nothing Then Return
+                Dim text As Object = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)
+                seen = box.Text & ": " & CStr(text) & ": " & String.Join(" ", box.Controls.Cast(Of Control).Select(Function(c) c.Text))
+                box.DialogResult = answer
+            End Sub
+        AddHandler Application.Idle, onIdle
+        Try
+            act()
+        Finally
+            RemoveHandler Application.Idle, onIdle
+        End Try
+        Return seen
+    End Function
+
+    ''' <summary>The workflow designer saves its diagram into the template's workflow, and draws it again from there; its
+    ''' save message and its closing question (the diagram redrawn counts as changed) show their texts.</summary>
     <Fact>
     Public Sub WorkflowDesignerSavesItsDiagram()
         Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
         gModule.g_oHome = New ESHome()
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(st, table)
-        Dim drawn As New List(Of String), seen As New List(Of String)
+        Dim drawn As New List(Of String), saved As String = Nothing, question As String = Nothing
+        Dim watch As New DialogWatch()
         For Each reopen As Boolean In {False, True}
             Dim dlg As New frmDgn_wf()
-            Drive(dlg, Sub() dlg.ShowAndReturn(tmp.RtId, tmp.RtName),
-                  Sub()
-                      Dim pic As ObtaTor.Uo_BaseGraphic = dlg.Controls.Find("picGraphic", True).OfType(Of ObtaTor.Uo_BaseGraphic)().Single()
-                      If reopen Then
-                          drawn.AddRange(pic.Shapes.Cast(Of CShape).Select(Function(s) s.Text))
-                      Else
-                          pic.AddShape(40, 30, 1, "Review", "")
-                          CType(dlg.Controls.Find("ToolStrip1", True).Single(), ToolStrip).Items("btnSave").PerformClick()
-                      End If
-                  End Sub, seen)
+            AddHandler dlg.Shown,
+                Sub()
+                    Dim pic As ObtaTor.Uo_BaseGraphic = dlg.Controls.Find("picGraphic", True).OfType(Of ObtaTor.Uo_BaseGraphic)().Single()
+                    If reopen Then
+                        drawn.AddRange(pic.Shapes.Cast(Of CShape).Select(Function(s) s.Text))
+                        question = AnswerBox(Sub() dlg.Close(), DialogResult.No)
+                    Else
+                        pic.AddShape(40, 30, 1, "Review", "")
+                        saved = AnswerBox(Sub() CType(dlg.Controls.Find("ToolStrip1", True).Single(), ToolStrip).Items("btnSave").PerformClick(), DialogResult.OK)
+                        dlg.Close()
+                    End If
+                End Sub
+            dlg.ShowAndReturn(tmp.RtId, tmp.RtName)
         Next
-        ' Only the designer's own messages: saved, and (closing unchanged) whether to save.
-        Assert.True(seen.Count = 2, String.Join(" ## ", seen))
+        Assert.Empty(watch.Seen)
+        Assert.Equal(": 工作流已保存。: OK", saved)
+        Assert.Equal("保存工作流: 工作流已修改，是否保存？: Yes No", question)
         Assert.Equal({"Review"}, drawn)
     End Sub
 End Class
