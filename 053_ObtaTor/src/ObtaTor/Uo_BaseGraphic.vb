@@ -1179,6 +1179,7 @@ Public Class Uo_BaseGraphic
     Public Overrides Sub Refresh()
         '===================================================
         MyBase.Refresh()
+        If _enabledChanging Then Return
 
         _currentL = ""
         _currentS = ""
@@ -1188,6 +1189,19 @@ Public Class Uo_BaseGraphic
 
         picGraphic.Refresh()
         DrawAll()
+    End Sub
+    ''' <summary>
+    ''' Mono repaints a control whose Enabled changes (a modal dialog over the form disables it) by calling Refresh:
+    ''' that repaint stays a plain one and leaves the shapes and lines.
+    ''' </summary>
+    Private _enabledChanging As Boolean
+    Protected Overrides Sub OnEnabledChanged(ByVal e As System.EventArgs)
+        _enabledChanging = True
+        Try
+            MyBase.OnEnabledChanged(e)
+        Finally
+            _enabledChanging = False
+        End Try
     End Sub
     Private Sub Panel1_beforeResize(ByVal e As System.EventArgs) Handles Panel1.beforeResize
         '===================================================
