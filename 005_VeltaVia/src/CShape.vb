@@ -124,6 +124,12 @@ Public Class CShape
         Lines = String.Join(",", Split(Lines, ",").Where(Function(k) k <> "" AndAlso k <> key))
     End Sub
 
+    ''' <summary>Takes the node off its diagram, with the connectors that end on it: the workflow designer (frmDgn_wf)
+    ''' deletes a task so, and a new one that the process refused.</summary>
+    Public Sub Delete()
+        m_parent.RemoveShape(Key)
+    End Sub
+
     Public Function GetPoint(pid As Integer) As CPoint
         Dim r As Single = m_left + m_width, b As Single = m_top + m_height
         Dim p As New CPoint

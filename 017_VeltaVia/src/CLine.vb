@@ -787,6 +787,13 @@ L1:
         Resume L0
     End Sub
 
+    ''' <summary>
+    ''' Takes the line off its diagram and off the shapes at its ends (the workflow designer's deletion of a route).
+    ''' </summary>
+    Public Sub Delete()
+        m_uoF.RemoveLine(m_sKey)
+    End Sub
+
     Public Sub Draw(ByVal g As System.Drawing.Graphics)
         Dim bii As Integer
         Dim poly As Pen

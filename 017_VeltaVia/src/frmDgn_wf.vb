@@ -652,12 +652,13 @@ errHand:
             .Add(fromShape, toShape, picGraphic)
         End With
         m_oL.Add(oL, shapeName)
-        ' For a route from a shape back to itself, Delete is called only once on that shape.
+        ' The route is registered on the shapes at its ends (once where both ends are one shape),
+        ' as the diagram's AddLine registers a connector.
         If fromShape = toShape Then
-            m_oS(toShape).Delete(shapeName)
+            m_oS(toShape).AddLine(shapeName)
         Else
-            m_oS(fromShape).Delete(shapeName)
-            m_oS(toShape).Delete(shapeName)
+            m_oS(fromShape).AddLine(shapeName)
+            m_oS(toShape).AddLine(shapeName)
         End If
 
         '重新绘制自身
@@ -1085,10 +1086,10 @@ errHand:
             End If
         End If
 
-        ' The shape's Text is split on commas, and each piece is deleted as a route key. For
-        ' example, "L_1,L_3" deletes L_1 and then L_3. When there are pieces, DeleteTask ends up
-        ' holding the result of the last DeleteRoute.
-        sL = m_oS.Item(shapeName).Text()
+        ' The shape's Lines (the keys of the routes that end on it) is split on commas, and each
+        ' piece is deleted as a route key. For example, "L_1,L_3" deletes L_1 and then L_3. When
+        ' there are pieces, DeleteTask ends up holding the result of the last DeleteRoute.
+        sL = m_oS.Item(shapeName).Lines
         If sL <> "" Then
             sList = Split(sL, DataTypeCS.VBComma, -1, CompareMethod.Text)
             For i = 0 To UBound(sList)
