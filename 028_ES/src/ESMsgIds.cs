@@ -1,130 +1,131 @@
 // Ids of error and log messages that the core raises through ResourceExternal.ErrMsg; the texts
-// live in the message resources, keyed by these ids.
+// live in the core's string table (Resources.res.resx), keyed by these ids. Each enum has its own
+// block of ids, apart from the ids that other code reads, so that no id has two meanings.
 
 /// <summary>Message ids of property and object errors.</summary>
 public enum Proper
 {
-    proDropIdxErr = 1,
-    proIncorrUsr = 2,
-    proInvalidObjRef = 3
+    proDropIdxErr = 101,
+    proIncorrUsr = 102,
+    proInvalidObjRef = 103
 }
 
 /// <summary>Message ids of session errors.</summary>
 public enum SesLog
 {
-    sesIdNotFnd = 1,
-    sesQryUsr = 2
+    sesIdNotFnd = 111,
+    sesQryUsr = 112
 }
 
 /// <summary>Message ids of login and connection errors.</summary>
 public enum CESEnum_ErrUserDefine
 {
-    ErrClientVerForceOnly = 1,
-    ErrClientVerTooLow = 2,
-    ErrDbConnFail = 3,
-    ErrDbVerHigherThanClnVer = 4,
-    ErrDbVerLowerThanClnVer = 5,
-    ErrLdapLoginFail = 6,
-    ErrLdapLoginNamePropBlank = 7,
-    ErrLdapNotEnable = 8,
-    ErrLdapUserPwdNoEnc = 9,
-    ErrLoginAcctLocked = 10,
-    ErrLoginAddtionalParam = 11,
-    ErrLoginCanNotUse = 12,
-    ErrLoginDbConnFail = 13,
-    ErrLoginDbNotExist = 14,
-    ErrLoginEmailSendCode = 15,
-    ErrLoginEmailSendSubject = 16,
-    ErrLoginIpNotValid = 17,
-    ErrLoginMobilePhoneBlank = 18,
-    ErrLoginNameNotSame = 19,
-    ErrLoginNotBindFp = 20,
-    ErrLoginPwdErr = 21,
-    ErrLoginUserTypeNotKnown = 22,
-    ErrLoginUsernameBlank = 23,
-    ErrLoginVerifyFp = 24,
-    ErrSesCntExceedLimited = 25,
-    ErrSysSettingNotExists = 26,
-    ErrUserCanNotUse = 27,
-    ErrUserLoginedFromOtherIP = 28,
-    ErrUserPwdExpired = 29,
-    kLoginNeedEmailVerCode = 30,
-    kLoginNeedVerCode = 31
+    ErrClientVerForceOnly = 201,
+    ErrClientVerTooLow = 202,
+    ErrDbConnFail = 203,
+    ErrDbVerHigherThanClnVer = 204,
+    ErrDbVerLowerThanClnVer = 205,
+    ErrLdapLoginFail = 206,
+    ErrLdapLoginNamePropBlank = 207,
+    ErrLdapNotEnable = 208,
+    ErrLdapUserPwdNoEnc = 209,
+    ErrLoginAcctLocked = 210,
+    ErrLoginAddtionalParam = 211,
+    ErrLoginCanNotUse = 212,
+    ErrLoginDbConnFail = 213,
+    ErrLoginDbNotExist = 214,
+    ErrLoginEmailSendCode = 215,
+    ErrLoginEmailSendSubject = 216,
+    ErrLoginIpNotValid = 217,
+    ErrLoginMobilePhoneBlank = 218,
+    ErrLoginNameNotSame = 219,
+    ErrLoginNotBindFp = 220,
+    ErrLoginPwdErr = 221,
+    ErrLoginUserTypeNotKnown = 222,
+    ErrLoginUsernameBlank = 223,
+    ErrLoginVerifyFp = 224,
+    ErrSesCntExceedLimited = 225,
+    ErrSysSettingNotExists = 226,
+    ErrUserCanNotUse = 227,
+    ErrUserLoginedFromOtherIP = 228,
+    ErrUserPwdExpired = 229,
+    kLoginNeedEmailVerCode = 230,
+    kLoginNeedVerCode = 231
 }
 
 /// <summary>Message ids of rule-repository errors.</summary>
 public enum CESEnum_ErrId
 {
-    ce15r05 = 1,
-    ce15r06 = 2,
-    ce15r07 = 3,
-    ce15r08 = 4,
-    csx0033 = 5,
-    el24 = 6,
-    ua13_11r01 = 7,
-    ua13_12r01 = 8,
-    ua13_13r01 = 9,
-    ua13_14r01 = 10,
-    ua13_15r01 = 11,
-    ua13_16r01 = 12,
-    ua13_18r01 = 13,
-    ua13_19r01 = 14,
-    ua13_20 = 15
+    ce15r05 = 121,
+    ce15r06 = 122,
+    ce15r07 = 123,
+    ce15r08 = 124,
+    csx0033 = 125,
+    el24 = 126,
+    ua13_11r01 = 127,
+    ua13_12r01 = 128,
+    ua13_13r01 = 129,
+    ua13_14r01 = 130,
+    ua13_15r01 = 131,
+    ua13_16r01 = 132,
+    ua13_18r01 = 133,
+    ua13_19r01 = 134,
+    ua13_20 = 135
 }
 
 /// <summary>Message ids of logged user actions.</summary>
 public enum CESEnum_LogAction
 {
-    ua_13_11_RuleQryDelete = 1,
-    ua_13_12_RuleDelCaseDelete = 2,
-    ua_13_13_RuleNewCaseDelete = 3,
-    ua_13_14_RuleUpdDelete = 4,
-    ua_13_15_RuleDelDetailDelete = 5,
-    ua_13_16_RuleInsDetailDelete = 6,
-    ua_13_18_RuleInsDTDelete = 7,
-    ua_13_18_RuleNewWordDelete = 8,
-    ua_13_20_SetRuleAppOrder = 9,
-    ua_15_4_WebApiWriterDelete = 10,
-    ua_15_5_WebApiReaderDelete = 11,
-    ua_15_6_ProcedureQryDelete = 12,
-    ua_15_7_ProcedureDelete = 13
+    ua_13_11_RuleQryDelete = 141,
+    ua_13_12_RuleDelCaseDelete = 142,
+    ua_13_13_RuleNewCaseDelete = 143,
+    ua_13_14_RuleUpdDelete = 144,
+    ua_13_15_RuleDelDetailDelete = 145,
+    ua_13_16_RuleInsDetailDelete = 146,
+    ua_13_18_RuleInsDTDelete = 147,
+    ua_13_18_RuleNewWordDelete = 148,
+    ua_13_20_SetRuleAppOrder = 149,
+    ua_15_4_WebApiWriterDelete = 150,
+    ua_15_5_WebApiReaderDelete = 151,
+    ua_15_6_ProcedureQryDelete = 152,
+    ua_15_7_ProcedureDelete = 153
 }
 
 /// <summary>Message ids of rule-definition log entries.</summary>
 public enum Enum_LogDesc
 {
-    ELOG_AddRuleDef = 1,
-    ELOG_AddRuleDef_2 = 2,
-    ELOG_DelRuleDef = 3,
-    ELOG_DelRuleDef_2 = 4,
-    ELOG_UptRuleDef = 5,
-    ELOG_UptRuleDef_2 = 6
+    ELOG_AddRuleDef = 161,
+    ELOG_AddRuleDef_2 = 162,
+    ELOG_DelRuleDef = 163,
+    ELOG_DelRuleDef_2 = 164,
+    ELOG_UptRuleDef = 165,
+    ELOG_UptRuleDef_2 = 166
 }
 
 /// <summary>Message ids of document and class errors.</summary>
 public enum Enum_ESErrNumber
 {
-    ClassHasChild = 1,
-    Doc_CaxWriterClassDeleteSucc = 2,
-    ProcDataError_DbFailed = 3
+    ClassHasChild = 171,
+    Doc_CaxWriterClassDeleteSucc = 172,
+    ProcDataError_DbFailed = 173
 }
 
 /// <summary>Message ids of template-class errors.</summary>
 public enum ES_basicerrorno
 {
-    No_privilege_to_delete_tmpclass = 1,
-    No_privilege_to_update_tmpclass = 2,
-    Tmpclass_HasChilds = 3,
-    Tmpclass_NoExist = 4
+    No_privilege_to_delete_tmpclass = 181,
+    No_privilege_to_update_tmpclass = 182,
+    Tmpclass_HasChilds = 183,
+    Tmpclass_NoExist = 184
 }
 
 /// <summary>Kinds of logged changes.</summary>
 public enum ES_LogActionType
 {
-    AddInfo = 1,
-    DelItem = 2,
-    OrderItems = 3,
-    UpdInfo = 4
+    AddInfo = 191,
+    DelItem = 192,
+    OrderItems = 193,
+    UpdInfo = 194
 }
 
 /// <summary>Error codes of the ERP link; NoErr is success.</summary>

@@ -54,11 +54,12 @@ public enum CESEnum_ErrCode
     SystemException = -2
 }
 
-/// <summary>Business-object numbers named by a restricting foreign key.</summary>
+/// <summary>Message ids of the user's restricting foreign keys (the delete they refuse names the records that
+/// hold the user); apart from the ids that other code reads.</summary>
 public static class ESEnum_BoNo
 {
-    public const int ES_User = 1;
-    public const int ES_Session = 2;
+    public const int ES_User = 301;
+    public const int ES_Session = 302;
 }
 
 /// <summary>The text template ESSmsSettingRepo.MakeSmsTxt builds: 0 is the verification-code message.</summary>
