@@ -46,5 +46,28 @@ namespace ES_Tests
             Assert.Equal(CESEnum_LoginErrResult.kLoginError, ret.loginErrResult);
             Assert.True(string.IsNullOrEmpty(state.loginInfo.sesId));
         }
+
+        /// <summary>A login to a database that doesn't exist is refused with the core's message for it (its string
+        /// table's text), which names the database.</summary>
+        [Fact]
+        public void GetInitConnToAMissingDatabaseNamesIt()
+        {
+            CESTypeConnApplyInfo a = new CESTypeConnApplyInfo();
+            a.server = "127.0.0.1";
+            a.port = 7777;
+            a.db = "nodb";
+            a.loginName = "admin";
+            a.pwd = "x";
+            a.AppNo = CESEnum_AppNo.Service;
+            a.loginType = CESEnum_LoginType.logESWeb;
+            a.hostname = "tests";
+            a.ipAddr = "127.0.0.1";
+            CESTypeConnRet ret = new CESTypeConnRet();
+            CESTypeConnState state = new CESTypeConnState();
+            ESUserConnRepo repo = new ESUserConnRepo();
+
+            Assert.False(repo.GetInitConn(a, ref ret, ref state));
+            Assert.Equal("数据库 [nodb] 不存在", repo.ErrDescription);
+        }
     }
 }
