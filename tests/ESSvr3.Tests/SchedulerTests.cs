@@ -70,7 +70,7 @@ namespace ESSvr3_Tests
             Assert.Equal(0, pTime);
             IESRecordset rs = m_db.Dba("ESSystem").ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
             Assert.Equal(2, rs.get_fieldsInt("State"));
-            Assert.Equal(ResourceText(54619), rs.get_fieldsText("Msg"));
+            Assert.Equal("功能未激活，无法执行.", rs.get_fieldsText("Msg"));
             Assert.Equal(0, m_db.Dba().ExecQuery("select 1 from " + table.Name).rowCount);
         }
 
@@ -266,7 +266,7 @@ namespace ESSvr3_Tests
                 RunLicensed();
                 IESRecordset rs = sys.ExecQuery("select State, Msg from ES_TaskSche where SchNo = " + schNo);
                 Assert.Equal(1, rs.get_fieldsInt("State"));
-                Assert.Equal(ResourceText(54617) + ": succeeded.", rs.get_fieldsText("Msg"));
+                Assert.Equal("定时同步用户: succeeded.", rs.get_fieldsText("Msg"));
                 ESUserRepo users = new ESUserRepo();
                 users.Connect(m_db.App, "", "");
                 ESUser u = users.GetOne(wang, CESEnum_KeyName.esByNo);
@@ -296,11 +296,6 @@ namespace ESSvr3_Tests
         private DateTime PlanTime(int schNo)
         {
             return m_db.Dba("ESSystem").ExecQuery("select PTime from ES_TaskSche where SchNo = " + schNo).get_fieldsDate("PTime", DateTime.MinValue);
-        }
-
-        private static string ResourceText(int id)
-        {
-            return "Undefined Resource R" + id;
         }
 
         private TaskRunner Licensed()
