@@ -3,15 +3,15 @@ using System.Collections.Generic;
 using CLDBCommon;
 
 /// <summary>
-/// 工作流仓储: the process of a template (ES_WorkFlow, one row per process) and its tasks (ES_WfTask). It is
-/// connected to the server or, in the case and process code (cESM, cProcInstRepo), to the local copy of the
-/// template. The designer's spec (PSpec) is not read here: the tasks and their flags come from ES_WfTask, the
-/// routes between them from ES_WfLink and the tasks' field settings from ES_WftFld. The flags that some callers
-/// pass to GetOneTask and GetOne are not read.
+/// 工作流仓储: the process of a template (ES_WorkFlow, one row per process), its tasks (ES_WfTask) and its routes
+/// (ES_WfLink). It is connected to the server or, in the case and process code (cESM, cProcInstRepo), to the local
+/// copy of the template. The designer's spec (PSpec) is not read here: the tasks, their flags and shapes come from
+/// ES_WfTask, the routes between them from ES_WfLink and the tasks' field settings from ES_WftFld. The flags that
+/// some callers pass to GetOneTask and GetOne are not read.
 /// </summary>
 public class cWorkflowRepo : BOSet1
 {
-    private const string TaskFields = "TId,RtId,PId,TType,TName,TDesc,Flag,IfReadOnly,CanReturn,SavePrompt,DelFlag,LogoutAfterCommit,SaveRetData,BackData,CanBatchDealWi";
+    private const string TaskFields = "TId,RtId,PId,TType,TName,TDesc,Flag,IfReadOnly,CanReturn,SavePrompt,DelFlag,LogoutAfterCommit,SaveRetData,BackData,CanBatchDealWi,ShapeName";
 
     /// <summary>
     /// 判断模板是否存在工作流
@@ -189,8 +189,8 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
-    /// 保存流程: the process row and its tasks. A new process or task gets its id here; a task marked IfDel is
-    /// deleted.
+    /// 保存流程: the process row, its tasks and its routes. A new process, task or route gets its id here; a task
+    /// marked IfDel is deleted.
     /// </summary>
     public bool Save(ref cWorkflow wf)
     {
@@ -221,6 +221,7 @@ public class cWorkflowRepo : BOSet1
 
             foreach (cWfTask t in wf.Tasks)
                 SaveTask(wf, t);
+            SaveLinks(wf);
             wf.__n280381b4c8703632d91e387f();
             return true;
         }
@@ -269,16 +270,54 @@ public class cWorkflowRepo : BOSet1
         vals.SetInt(11, "SaveRetData", t.SaveRetData ? 1 : 0);
         vals.SetInt(12, "BackData", t.BackData ? 1 : 0);
         vals.SetInt(13, "CanBatchDealWi", t.CanBatchDealWi ? 1 : 0);
+        vals.SetText(14, "ShapeName", t.ShapeName);
         where.SetInt(0, "TId", t.TId);
         if (isNew)
         {
-            vals.SetInt(14, "TId", t.TId);
+            vals.SetInt(15, "TId", t.TId);
             if (!m_oDba.InsertTable("ES_WfTask", vals))
                 ThrowError(m_oDba.errDescription);
         }
         else if (!m_oDba.UpdateTable("ES_WfTask", vals, where))
             ThrowError(m_oDba.errDescription);
         t.TId_0 = t.TId;
+    }
+
+    /// <summary>
+    /// Writes the routes of wf in place of its saved ones (ES_WfLink): each from and to the tasks that its
+    /// FromTaskName and ToTaskName name, by their ids, as ReadLinks reads them back.
+    /// </summary>
+    private void SaveLinks(cWorkflow wf)
+    {
+        cESParams where = new cESParams();
+        where.SetInt(0, "PId", wf.PId);
+        if (!m_oDba.DeleteTable("ES_WfLink", where))
+            ThrowError(m_oDba.errDescription);
+        foreach (cWfLink l in wf.Links)
+        {
+            if (l.RouteId == 0)
+                l.RouteId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdRouteId);
+            l.PId = wf.PId;
+            if (wf.Tasks.ContainsKey(l.FromTaskName))
+                l.TId = wf.Tasks.Item(l.FromTaskName).TId;
+            if (wf.Tasks.ContainsKey(l.ToTaskName))
+                l.TTId = wf.Tasks.Item(l.ToTaskName).TId;
+            cESParams vals = new cESParams();
+            vals.SetInt(0, "PId", l.PId);
+            vals.SetInt(1, "RouteId", l.RouteId);
+            vals.SetInt(2, "TId", l.TId);
+            vals.SetInt(3, "TtId", l.TTId);
+            vals.SetText(4, "ShapeName", l.ShapeName);
+            vals.SetInt(5, "HasExp", l.HasExp ? 1 : 0);
+            vals.SetText(6, "ExpDesc", l.ExpDesc);
+            vals.SetText(7, "ExpSpec", l.ExpSpec);
+            vals.SetInt(8, "JointType", (int)l.JointType);
+            vals.SetInt(9, "JointNum", l.JointNum);
+            vals.SetInt(10, "JointNumType", (int)l.JointNumType);
+            vals.SetText(11, "LinkDesc", l.LinkDesc);
+            if (!m_oDba.InsertTable("ES_WfLink", vals))
+                ThrowError(m_oDba.errDescription);
+        }
     }
 
     /// <summary>Rewrites the conditions of the routes routeIds (ES_WfLink) after tables or fields were renamed.</summary>
@@ -591,7 +630,7 @@ public class cWorkflowRepo : BOSet1
     /// Builds template rtId's workflow from a workflow's XML (the workFlow element cWorkflow.ToXml writes, alone or inside
     /// a wrapper, as a template's save-as and import hand it on) and saves it: the process, its tasks (loaded against
     /// the template's tables, the roles, departments and rules; with convert, the tasks' transfer sources are read as
-    /// ids) and its diagram. A workflow the template has already is loaded over.
+    /// ids), its routes and its diagram. A workflow the template has already is loaded over.
     /// </summary>
     public bool FromSXml(string xml, string rtId, bool convert)
     {
@@ -628,6 +667,9 @@ public class cWorkflowRepo : BOSet1
             System.Xml.XmlElement tasks = (System.Xml.XmlElement)el.SelectSingleNode("Tasks");
             if (tasks != null)
                 wf.Tasks.TasksLoad(tasks, rtId, roleRepo.GetList(false, "", false, true), deptRepo.GetList(-1, ""), rts, rules, convert);
+            System.Xml.XmlElement links = (System.Xml.XmlElement)el.SelectSingleNode("Links");
+            if (links != null)
+                wf.Links.FromXml(links);
             System.Xml.XmlNode graphic = el.SelectSingleNode("graphic");
             if (graphic != null)
                 wf.Graphic = graphic.OuterXml;
@@ -809,6 +851,8 @@ public class cWorkflowRepo : BOSet1
             if (withDeleted || !t.IfDel)
                 wf.AddTask(t);
         }
+        foreach (cWfLink l in ReadLinks(byPId, wf.Tasks))
+            wf.AddRoute(l);
         wf.__n280381b4c8703632d91e387f();
         return wf;
     }
@@ -836,6 +880,7 @@ public class cWorkflowRepo : BOSet1
             t.SaveRetData = rs.get_fieldsInt("SaveRetData") != 0;
             t.BackData = rs.get_fieldsInt("BackData") != 0;
             t.CanBatchDealWi = rs.get_fieldsInt("CanBatchDealWi") != 0;
+            t.ShapeName = rs.get_fieldsText("ShapeName");
             t.Exist = true;
             tasks.Add(t);
             rs.MoveNext();

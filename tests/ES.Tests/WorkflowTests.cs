@@ -128,5 +128,35 @@ namespace ES_Tests
             Assert.Equal(starter.RcId, open.get_fieldsText("_rcId", ""));
             Assert.Equal(0, items.GetList(other.Id, CESEnum_wiState.wiState_Open, ref rowCount, ref sortName).rowCount);
         }
+
+        [Fact]
+        public void SavedRouteIsReadBackAndKeptThroughItsWorkflowsXml()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = db.NewTemplate(db.As(u), ref table);
+            cWorkflowRepo repo = new cWorkflowRepo();
+            repo.Connect(db.As(u), "", "");
+            cWorkflow wf = new cWorkflow { RtId = t.RtId, PName = "Orders" };
+            wf.AddTask(new cWfTask { TType = CESEnum_wfTaskType.startTask, TName = "Fill in", ShapeName = "S_1" });
+            wf.AddTask(new cWfTask { TType = CESEnum_wfTaskType.normalTask, TName = "Review", ShapeName = "S_2" });
+            wf.AddRoute(new cWfLink { ShapeName = "L_1", FromTaskName = "Fill in", ToTaskName = "Review" });
+            Assert.True(repo.Save(ref wf), repo.ErrDescription);
+
+            cWorkflow back = repo.GetOne(t.RtId);
+            cWfLink route = back.FindRoute("L_1");
+            Assert.Equal(back.FindTask("S_1").TId, route.TId);
+            Assert.Equal(back.FindTask("S_2").TId, route.TTId);
+
+            // Another template's workflow made from its XML, as save-as and import make one.
+            string xml = "";
+            Assert.True(back.ToXml(ref xml), back.ErrDescription);
+            cTmp copy = db.NewTemplate(db.As(u), ref table);
+            Assert.True(repo.FromSXml(xml, copy.RtId, false), repo.ErrDescription);
+            cWorkflow copied = repo.GetOne(copy.RtId);
+            route = copied.FindRoute("L_1");
+            Assert.Equal(copied.FindTask("S_1").TId, route.TId);
+            Assert.Equal(copied.FindTask("S_2").TId, route.TTId);
+        }
     }
 }

@@ -3138,6 +3138,7 @@ create table if not exists ES_WfTask (
     BackData int,
     rtName varchar,
     CanBatchDealWi int,
+    ShapeName varchar,
     _dealPrt varchar,
     _readPrt varchar,
     primary key (TId)
