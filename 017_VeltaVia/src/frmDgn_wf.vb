@@ -219,8 +219,8 @@ errHand:
         '判断释放时候是有鼠标 在一个结束任务(结束事件)上按住的，那么就改变其ToTaskName。
         If m_sCurrentL <> "" Then
             ' After a drag, the current route is re-registered using the names of the tasks behind
-            ' its end and start shapes, passed in that order.
-            m_oProc.RedirectRoute(m_sCurrentL, m_oProc.FindTask(m_oL.Item(m_sCurrentL).EndKey).TName, m_oProc.FindTask(m_oL.Item(m_sCurrentL).StartKey).TName)
+            ' its start and end shapes, passed in that order.
+            m_oProc.RedirectRoute(m_sCurrentL, m_oProc.FindTask(m_oL.Item(m_sCurrentL).StartKey).TName, m_oProc.FindTask(m_oL.Item(m_sCurrentL).EndKey).TName)
         End If
 
 
@@ -390,7 +390,7 @@ errHand:
                                 End If
 
                                 sStartTName = m_sCurrentS
-                                sEndTName = m_oS(i).Text
+                                sEndTName = m_oS(i).Key
 
                                 ' ExistRoute shows its own message and resets the modes, so this
                                 ' only needs to stop.
@@ -433,7 +433,7 @@ errHand:
 
                                 ' The route counter is advanced only when AddRoute succeeds, so a
                                 ' cancelled dialog reuses the same number next time.
-                                If AddRoute("L_" & CStr(m_iRoutes + 1), m_sCurrentS, m_oS.Item(i).Text) Then
+                                If AddRoute("L_" & CStr(m_iRoutes + 1), m_sCurrentS, m_oS.Item(i).Key) Then
                                     m_iRoutes = m_iRoutes + 1
                                 End If
                                 ' After connecting, line mode ends and neither end stays selected.

@@ -52,9 +52,56 @@ Public Class WorkflowEditingTests
     End Function
 
     ''' <summary>The mouse pressed at (x, y) on the diagram, as a click starts: the designer selects there (the release on
-    ''' a route reads the tasks at its ends, which a reopened diagram has none of: see the README).</summary>
+    ''' a route reads the tasks at its ends, which a diagram drawn without tasks has none of).</summary>
     Private Shared Sub Press(pic As ObtaTor.Uo_BaseGraphic, x As Integer, y As Integer)
         GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pic.Graphic(), {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+    End Sub
+
+    ''' <summary>A click at (x, y) on the diagram: the mouse pressed and released there.</summary>
+    Private Shared Sub ClickAt(pic As ObtaTor.Uo_BaseGraphic, x As Integer, y As Integer)
+        Press(pic, x, y)
+        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pic.Graphic(), {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+    End Sub
+
+    ''' <summary>A route drawn with the mouse from one task to another, both saved through the core, and clicked, is saved
+    ''' from the first to the second: it stands on the reopened diagram, is clicked and saved again there, and the process
+    ''' finds the second task after the first.</summary>
+    <Fact>
+    Public Sub RouteDrawnBetweenSavedTasksIsKept()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome()
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim seen As New List(Of String), lines As String = ""
+        Design(tmp, Sub(pic, bar)
+                        pic.AddShape(40, 40, 1, "Fill in", "", "S_1")
+                        pic.AddShape(240, 40, 1, "Review", "", "S_2")
+                        bar.Items("btnSave").PerformClick()
+                    End Sub, New Queue(Of String)({"OK"}), seen)
+        ' The diagram's tasks, saved through the core on their shapes.
+        Dim repo As New cWorkflowRepo()
+        repo.Connect(st, "", "")
+        Dim wf As cWorkflow = repo.GetOne(tmp.RtId)
+        wf.AddTask(New cWfTask With {.TType = cWfTask.LaunchTaskMode, .TName = "Fill in", .ShapeName = "S_1"})
+        wf.AddTask(New cWfTask With {.TType = cWfTask.CopyTaskMode, .TName = "Review", .ShapeName = "S_2"})
+        Assert.True(repo.Save(wf), repo.ErrDescription)
+        ' The route from S_1 to S_2 (its dialog's OK), then a click on it, between the shapes (64 x 64 each).
+        Design(tmp, Sub(pic, bar)
+                        bar.Items("btnFlow").PerformClick()
+                        ClickAt(pic, 72, 72)
+                        ClickAt(pic, 272, 72)
+                        ClickAt(pic, 170, 72)
+                        bar.Items("btnSave").PerformClick()
+                    End Sub, New Queue(Of String)({"cmdOk", "OK"}), seen)
+        Design(tmp, Sub(pic, bar)
+                        ClickAt(pic, 170, 72)
+                        lines = String.Join(",", pic.Lines.Cast(Of CLine).Select(Function(l) l.Key & ":" & l.StartKey & ">" & l.EndKey))
+                        bar.Items("btnSave").PerformClick()
+                    End Sub, New Queue(Of String)({"OK"}), seen)
+        Assert.True(seen.SequenceEqual({"MessageBoxForm: OK", "frmDgn_wfLine: cmdOk", "MessageBoxForm: OK", "MessageBoxForm: OK"}), String.Join(" ## ", seen))
+        Assert.Equal("L_1:S_1>S_2", lines)
+        Dim fillIn As Integer = repo.GetOne(tmp.RtId).FindTask("S_1").TId
+        Assert.Equal({"Review"}, repo.getTaskNextWf(tmp.RtId, fillIn).Tasks.Cast(Of cWfTask).Select(Function(t) t.TName))
     End Sub
 
     ''' <summary>A new task that the process refuses (its dialog cancelled) goes off the diagram again; a route and a task
