@@ -7,6 +7,8 @@
 #include <string.h>
 #include <strings.h>
 #include <ctype.h>
+#include <unistd.h>
+#include <pthread.h>
 
 static char *trim(char *s)
 {
@@ -103,10 +105,15 @@ long WritePrivateProfileString(const char *section, const char *key, const char 
         if (!sawSection) { PUT("["); PUT(section); PUT("]\n"); }
         PUT(key); PUT("="); PUT(value); PUT("\n");
     }
-    f = open_ini(file, "w");
+    /* Written beside the file and renamed over it: another program reading it meanwhile (each one reads
+       server.ini for its database connections) finds the old text or the new, never an emptied file. */
+    snprintf(name, sizeof name, "%s", file);
+    for (p = name; *p; p++) if (*p == '\\') *p = '/';
+    snprintf(line, sizeof line, "%s.%ld.%lx.tmp", name, (long)getpid(), (unsigned long)pthread_self());
+    f = fopen(line, "w");
     if (!f) { free(out); return 0; }
     fputs(out, f);
     fclose(f);
     free(out);
-    return 1;
+    return rename(line, name) == 0;
 }
