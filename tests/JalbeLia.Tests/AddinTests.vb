@@ -119,8 +119,8 @@ Public Class AddinTests
         Assert.True(Visible(connect, "Menu_1"))
     End Sub
 
-    ''' <summary>The running desktop clients (ES2012.exe, under Mono).</summary>
-    Private Shared Function Clients() As List(Of Process)
+    ''' <summary>The running desktop clients (ES2012.exe, under Mono), those whose command line holds args if given.</summary>
+    Private Shared Function Clients(Optional args As String = "") As List(Of Process)
         Dim found As New List(Of Process)
         For Each procDir As String In IO.Directory.GetDirectories("/proc")
             Dim cmd As String
@@ -129,7 +129,7 @@ Public Class AddinTests
             Catch
                 Continue For
             End Try
-            If cmd.Contains("ES2012.exe") Then
+            If cmd.Contains("ES2012.exe") AndAlso cmd.Contains(args) Then
                 Try
                     found.Add(Process.GetProcessById(CInt(IO.Path.GetFileName(procDir))))
                 Catch
@@ -160,10 +160,10 @@ Public Class AddinTests
     End Sub
 
     ''' <summary>055's launcher opens a work item: it starts the host, which loads the add-in, has the add-in log in
-    ''' (its client, refused by the licence, calls nothing back; the test signs in behind the check as the client would),
-    ''' waits for the session and hands the work item to the add-in, whose facade opens its case through the core. The
-    ''' case is unknown here (a case is made by cESM's hidden case tables), so the core's case read answers 53111 and the
-    ''' facade shows that error.</summary>
+    ''' (its client, refused by the licence, calls nothing back; once the add-in's login has started it, the test signs in
+    ''' behind the check as the client would), waits for the session and hands the work item to the add-in, whose facade
+    ''' opens its case through the core. The case is unknown here (a case is made by cESM's hidden case tables), so the
+    ''' core's case read answers 53111 and the facade shows that error.</summary>
     <Fact>
     Public Sub TheLauncherOpensAWorkItemInTheLoggedInAddin()
         Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
@@ -175,11 +175,10 @@ Public Class AddinTests
         Dim client As Object = New SignedInClient(st)
         Dim signIn As New Threading.Thread(
             Sub()
-                Dim xl As Excel.Application = Nothing
-                While xl Is Nothing
+                While Clients(u.Login).Count = 0
                     Threading.Thread.Sleep(50)
-                    xl = CType(hostField.GetValue(Nothing), Excel.Application)
                 End While
+                Dim xl = CType(hostField.GetValue(Nothing), Excel.Application)
                 CType(xl.COMAddIns.Item("JalbeLia.Connect").Object, Connect).outerLogin(client)
             End Sub)
         signIn.Start()

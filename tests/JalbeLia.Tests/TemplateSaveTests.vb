@@ -17,16 +17,22 @@ Public Class TemplateSaveTests
         Return t
     End Function
 
-    ''' <summary>Answers each message box with the button whose text contains answer; returns the texts shown.</summary>
+    ''' <summary>Answers each message box that act shows with the button whose text contains answer; returns the texts
+    ''' shown. Other tests' forms (the facade's waiting message, its errors) may be open meanwhile: they are left alone.</summary>
     Private Shared Function Answering(answer As String, act As Func(Of Boolean), ByRef result As Boolean) As List(Of String)
         Dim shown As New List(Of String)
+        Dim answered As New HashSet(Of Form)
         Dim t As New Timer With {.Interval = 100}
         AddHandler t.Tick,
             Sub()
-                For Each f In Application.OpenForms.Cast(Of Form)().ToArray()
+                For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.GetType().Name = "MessageBoxForm" AndAlso Not o.InvokeRequired AndAlso Not answered.Contains(o)).ToArray()
+                    ' A box that is still being built, or already closing, has no such button: a later tick answers it.
+                    Dim button = f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Contains(answer))
+                    If button Is Nothing Then Continue For
+                    answered.Add(f)
                     ' Mono's message box keeps its text in this field.
                     shown.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f)))
-                    f.Controls.OfType(Of Button)().First(Function(b) b.Text.Contains(answer)).PerformClick()
+                    button.PerformClick()
                 Next
             End Sub
         t.Start()
