@@ -17,7 +17,7 @@ namespace CLDBCommon
     /// to select * from Name(args), db..table and db.dbo.table to db.table (each ES database is a
     /// schema, see cDBAccessorCreator.Target), "Name" to "name" (as the openGauss branch turns on
     /// enable_ignore_case_in_dquotes), and drops dbo., the linked-server mark @., and the hints
-    /// with (nolock), (nolock), (rowlock,nolock) and the join hints (inner hash join …); DATEADD(unit, n, date) to
+    /// with (nolock), a bare (nolock), (rowlock,nolock) and the join hints (inner hash join …); DATEADD(unit, n, date) to
     /// date + n * interval '1 unit'; a temp table #name or ##name to
     /// pg_temp.name, and the row number identity(int,1,1) of a SELECT … INTO to row_number() over (). Install gives each
     /// database the + operator on text (SQL Server's string concatenation) when an accessor first

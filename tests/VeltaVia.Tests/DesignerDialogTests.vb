@@ -10,7 +10,7 @@ Public Class DesignerDialogTests
 
     ''' <summary>Shows dlg; once it is up, act reads and drives it, and it closes. Any other window that opens meanwhile (a
     ''' message, an error) is closed, its texts kept in seen.</summary>
-    Private Shared Sub Drive(dlg As Form, show As Action, act As Action, seen As List(Of String))
+    Friend Shared Sub Drive(dlg As Form, show As Action, act As Action, seen As List(Of String))
         Dim t As New Timer() With {.Interval = 300}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot dlg).ToList()

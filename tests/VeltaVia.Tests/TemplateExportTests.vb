@@ -8,31 +8,6 @@ Public Class TemplateExportTests
         Me.db = db
     End Sub
 
-    ''' <summary>Shows dlg through show; once it is up, act drives it, and it closes. Each other window that opens meanwhile
-    ''' (a message, an error) waits until it is answered: it is closed, its kind and error text kept in seen.</summary>
-    Private Shared Sub Drive(dlg As Form, show As Action, act As Action, seen As List(Of String))
-        Dim t As New Timer() With {.Interval = 200}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot dlg).ToList()
-                                   seen.Add(String.Join(": ", {f.GetType().Name}.Concat(f.Controls.Find("txtDesc", True).Select(Function(c) c.Text))))
-                                   f.Close()
-                               Next
-                           End Sub
-        AddHandler dlg.Shown, Sub()
-                                  Try
-                                      act()
-                                  Finally
-                                      dlg.Close()
-                                  End Try
-                              End Sub
-        t.Start()
-        Try
-            show()
-        Finally
-            t.Stop()
-        End Try
-    End Sub
-
     ''' <summary>Exporting a template writes its workbook and its spec (the core's, encrypted by ESDm's ModEncrypt) into a
     ''' folder of its name (the administrator's template list: the user as the facade loads it); once the template is
     ''' deleted, the import of that spec (picked, OK) makes it again: its number and name, its workbook, its table with its
@@ -65,10 +40,10 @@ Public Class TemplateExportTests
 
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("export")), seen As New List(Of String)
         Dim export As New frmDgn_TmpExport()
-        Drive(export, Sub() export.ShowAndReturn(tmp.RtId, dir),
+        DesignerDialogTests.Drive(export, Sub() export.ShowAndReturn(tmp.RtId, dir),
               Sub() CType(export.Controls.Find("cmdOk", True).Single(), Button).PerformClick(), seen)
         ' Only the export's closing message (its text is the string table's 5400).
-        Assert.Equal({"MessageBoxForm"}, seen)
+        Assert.Equal({": OK"}, seen)
         Dim folder As String = IO.Path.Combine(dir, tmp.Name)
         Assert.Equal(bytes, IO.File.ReadAllBytes(IO.Path.Combine(folder, tmp.Name & ".xlsx")))
 
@@ -79,13 +54,13 @@ Public Class TemplateExportTests
         Dim import As New frmDgn_TmpImport()
         Dim result As DialogResult
         Dim failed As String = Nothing
-        Drive(import, Sub() result = import.ShowAndReturn(path:=IO.Path.Combine(folder, tmp.Name & ".xml").Replace("/", "\")),
+        DesignerDialogTests.Drive(import, Sub() result = import.ShowAndReturn(path:=IO.Path.Combine(folder, tmp.Name & ".xml").Replace("/", "\")),
               Sub()
                   CType(import.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
                   failed = import.Controls.Find("txtErr", True).Single().Text
               End Sub, seen)
         ' Its closing message only, and no step failed (the dialog's error page).
-        Assert.True(seen.SequenceEqual({"MessageBoxForm"}), String.Join(" ## ", seen))
+        Assert.True(seen.SequenceEqual({": OK"}), String.Join(" ## ", seen))
         Assert.Equal("", failed)
         Assert.Equal(DialogResult.OK, result)
         Dim back As cTmp = tmpRepo.GetOne(tmp.No, CESEnum_KeyName.No, False)
