@@ -419,7 +419,14 @@ public class ESHome : BOItem
         }
         finally
         {
-            if (conn.Connected) conn.Disconnect();
+            try
+            {
+                if (conn.Connected) conn.Disconnect();
+            }
+            catch (NullReferenceException)
+            {
+                // The library's Disconnect races its reader thread, which ends as the server closes on the unbind.
+            }
         }
     }
 }

@@ -1,7 +1,6 @@
 using System.Diagnostics;
 using System.IO;
 using CLDBCommon;
-using Novell.Directory.Ldap;
 using Xunit;
 using static ES_Tests.Slapd;
 
@@ -29,13 +28,9 @@ namespace ES_Tests
             try
             {
                 string zhang = db.Unique("zhang"), li = db.Unique("li");
-                LdapConnection conn = new LdapConnection();
-                conn.Connect("127.0.0.1", port);
-                conn.Bind(LdapConnection.Ldap_V3, Admin, AdminPwd);
-                conn.Add(Entry(Base, "dcObject,organization", "dc=es", "o=es"));
-                conn.Add(Entry("uid=" + zhang + "," + Base, "inetOrgPerson", "uid=" + zhang, "cn=Zhang " + zhang, "sn=Zhang", "mail=" + zhang + "@es.test"));
-                conn.Add(Entry("uid=" + li + "," + Base, "inetOrgPerson", "uid=" + li, "cn=Li " + li, "sn=Li"));
-                conn.Disconnect();
+                Slapd.Add(port, Entry(Base, "dcObject,organization", "dc=es", "o=es"),
+                    Entry("uid=" + zhang + "," + Base, "inetOrgPerson", "uid=" + zhang, "cn=Zhang " + zhang, "sn=Zhang", "mail=" + zhang + "@es.test"),
+                    Entry("uid=" + li + "," + Base, "inetOrgPerson", "uid=" + li, "cn=Li " + li, "sn=Li"));
 
                 EsDatabase.Exec(db.Dba(), string.Format("update ES_HomeInfo set LdEnable = 1, LdHost = '127.0.0.1', LdPort = {0}, LdBaseDn = '{1}', "
                     + "LdBindDn = '{2}', LdPasswd = '{3}', LDUidFirst = 1, LDFilter = null", port, Base, Admin, AdminPwd));

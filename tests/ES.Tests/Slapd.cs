@@ -27,6 +27,23 @@ namespace ES_Tests
             return new LdapEntry(dn, set);
         }
 
+        /// <summary>Adds the entries as the administrator.</summary>
+        internal static void Add(int port, params LdapEntry[] entries)
+        {
+            LdapConnection conn = new LdapConnection();
+            conn.Connect("127.0.0.1", port);
+            conn.Bind(LdapConnection.Ldap_V3, Admin, AdminPwd);
+            foreach (LdapEntry e in entries) conn.Add(e);
+            try
+            {
+                conn.Disconnect();
+            }
+            catch (NullReferenceException)
+            {
+                // As in ESApi's SearchLdap: the library's Disconnect races its reader thread.
+            }
+        }
+
         /// <summary>slapd in the foreground with a directory of its own under dir, listening on 127.0.0.1 at a free port.</summary>
         internal static Process Start(string dir, out int port)
         {

@@ -9,7 +9,6 @@ using CommonLib;
 using ES_Tests;
 using ESSvr3;
 using Lorsario.Zenvaro.Core;
-using Novell.Directory.Ldap;
 using Xunit;
 using static ES_Tests.Slapd;
 
@@ -245,12 +244,8 @@ namespace ESSvr3_Tests
             try
             {
                 string wang = m_db.Unique("wang");
-                LdapConnection conn = new LdapConnection();
-                conn.Connect("127.0.0.1", port);
-                conn.Bind(LdapConnection.Ldap_V3, Admin, AdminPwd);
-                conn.Add(Entry(Base, "dcObject,organization", "dc=es", "o=es"));
-                conn.Add(Entry("uid=" + wang + "," + Base, "inetOrgPerson", "uid=" + wang, "cn=Wang " + wang, "sn=Wang"));
-                conn.Disconnect();
+                Slapd.Add(port, Entry(Base, "dcObject,organization", "dc=es", "o=es"),
+                    Entry("uid=" + wang + "," + Base, "inetOrgPerson", "uid=" + wang, "cn=Wang " + wang, "sn=Wang"));
                 EsDatabase.Exec(m_db.Dba(), string.Format("update ES_HomeInfo set LdEnable = 1, LdHost = '127.0.0.1', LdPort = {0}, LdBaseDn = '{1}', "
                     + "LdBindDn = '{2}', LdPasswd = '{3}', LDUidFirst = 1, LDFilter = null", port, Base, Admin, AdminPwd));
                 // The user manager's settings page saves the sync task with its schedule.
