@@ -591,7 +591,7 @@ L0:
 		Dim sTmpId As String
 		Dim sINo As String
 		sTmpId = tmpNode.GetAttribute("TmpId")
-		sINo = tmpNode.GetAttribute("NO")
+		sINo = CType(tmpNode.SelectSingleNode("TmpProp"), System.Xml.XmlElement).GetAttribute("rtNo")
 		oTmpNode1 = tmpNode.SelectSingleNode("Tables")
 		If oTmpNode1 IsNot Nothing AndAlso oTmpNode1.HasChildNodes Then
 			iTmp = 0
@@ -641,7 +641,7 @@ L2:
 		oRegRepo = New cRuleBaseRepo
 		If oTmpNode IsNot Nothing AndAlso oTmpNode.HasChildNodes Then
 			Dim sTmpId As String = tmpNode.GetAttribute("TmpId")
-			Dim sINo As String = tmpNode.GetAttribute("NO")
+			Dim sINo As String = CType(tmpNode.SelectSingleNode("TmpProp"), System.Xml.XmlElement).GetAttribute("rtNo")
 			'检查是否有重号
 			If String.IsNullOrEmpty(sTmpId) Then
 				m_sErrText = m_sErrText & ResourceControl.LoadResString(28882) & ResourceControl.LoadResString(28884) & ResourceControl.LoadResString(28886, ResourceControl.LoadResString(28887)) & vbCr
@@ -680,7 +680,7 @@ L2:
 		Dim sTmpId, sTmpNO As String
 		oNode1 = tmpNode.SelectSingleNode("workFlow")
 		sTmpId = tmpNode.GetAttribute("TmpId")
-		sTmpNO = tmpNode.GetAttribute("NO")
+		sTmpNO = CType(tmpNode.SelectSingleNode("TmpProp"), System.Xml.XmlElement).GetAttribute("rtNo")
 		
 		Dim oWfRepo As New cWorkflowRepo
 		Call oWfRepo.Connect(g_newConnState, "", "")

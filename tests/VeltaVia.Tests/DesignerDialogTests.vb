@@ -14,7 +14,8 @@ Public Class DesignerDialogTests
         Dim t As New Timer() With {.Interval = 300}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot dlg).ToList()
-                                   seen.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                                   Dim text As Object = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
+                                   seen.Add(f.Text & ": " & If(text Is Nothing, "", text & ": ") & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
                                    f.Close()
                                Next
                            End Sub

@@ -42,8 +42,8 @@ Public Class TemplateExportTests
         Dim export As New frmDgn_TmpExport()
         DesignerDialogTests.Drive(export, Sub() export.ShowAndReturn(tmp.RtId, dir),
               Sub() CType(export.Controls.Find("cmdOk", True).Single(), Button).PerformClick(), seen)
-        ' Only the export's closing message (its text is the string table's 5400).
-        Assert.Equal({": OK"}, seen)
+        ' Only the export's closing message.
+        Assert.Equal({": 导出完成。: OK"}, seen)
         Dim folder As String = IO.Path.Combine(dir, tmp.Name)
         Assert.Equal(bytes, IO.File.ReadAllBytes(IO.Path.Combine(folder, tmp.Name & ".xlsx")))
 
@@ -53,14 +53,18 @@ Public Class TemplateExportTests
         seen.Clear()
         Dim import As New frmDgn_TmpImport()
         Dim result As DialogResult
-        Dim failed As String = Nothing
+        Dim failed As String = Nothing, results As New List(Of String)
         DesignerDialogTests.Drive(import, Sub() result = import.ShowAndReturn(path:=IO.Path.Combine(folder, tmp.Name & ".xml").Replace("/", "\")),
               Sub()
                   CType(import.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
                   failed = import.Controls.Find("txtErr", True).Single().Text
+                  Dim grd As Ocx11.MyGrid = CType(import.Controls.Find("grdResult", True).Single(), Ocx11.MyGrid)
+                  results.AddRange(Enumerable.Range(0, grd.RowCount).Select(Function(i) CStr(grd.Rows(i).Cells(0).Value)))
               End Sub, seen)
-        ' Its closing message only, and no step failed (the dialog's error page).
-        Assert.True(seen.SequenceEqual({": OK"}), String.Join(" ## ", seen))
+        ' Its closing message only, and no step failed (the dialog's error page); the result lines name the template by
+        ' its number.
+        Assert.True(seen.SequenceEqual({": 图档导入完成。: OK"}), String.Join(" ## ", seen))
+        Assert.Contains("导入图档 [" & tmp.No & "] 的工作流", results)
         Assert.Equal("", failed)
         Assert.Equal(DialogResult.OK, result)
         Dim back As cTmp = tmpRepo.GetOne(tmp.No, CESEnum_KeyName.No, False)
