@@ -843,13 +843,13 @@ namespace Lorsario.Zenvaro.Core
                     tmpTable.AddField(fldName, fldtype, "", "", _fld.L, isprikey, CESEnum_SysId.none, false, "", "", 0, false, true, "", _fld.D, _fld.InnerType, "", false, isIdentity, isText);
                 }
             }
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRcId), ESDataTypes.esInteger);
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRc1), ESDataTypes.esInteger);
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysWiId), ESDataTypes.esInteger);
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRtId), ESDataTypes.esInteger);
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRn), ESDataTypes.esVarchar);
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysCn), ESDataTypes.esVarchar);
-            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysChanged), ESDataTypes.esVarchar);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRcId), ESDataTypes.esVarchar);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRc1), ESDataTypes.esVarchar);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysWiId), ESDataTypes.esVarchar);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRtId), ESDataTypes.esVarchar);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysRn), ESDataTypes.esInteger);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysCn), ESDataTypes.esInteger);
+            tmpTable.AddField(SqlHelper.SysFldName(CESEnum_SysFld.sysChanged), ESDataTypes.esInteger);
             tmpTable.FdsDbmsType = DT.FdsDbmsType;
             return tmpTable;
         }
