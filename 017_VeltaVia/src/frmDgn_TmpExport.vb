@@ -930,7 +930,7 @@ ErrorHandler:
                 iIndex = iIndex + 1
                 oRecordset = oDataAccessor.get_rsListItem(iIndex)
 
-                ExportData.Record2Arr(oRecordset, fields, data)
+                ExportData.Record2Arr(oRecordset, fields, data, 0)
 
                 sheetNames.Add(rtTable.Name)
                 ' res holds a fields array followed by a data array for each sheet, in the same

@@ -492,9 +492,9 @@ L0:
 		Dim aVals As System.Array = Nothing
 		Dim lSize As Integer
 		If chkImportData.Checked Then
-			' The file is "<Name>标准自动编号.txt" in the export folder and is read only when data
-			' import is checked.
-			sImportFile = m_sFolder & ModPubFunc.ReplaceFileName(oNode.GetAttribute("name")) & "标准自动编号.txt"
+			' The file is "AutoId\<Name>.xls" in the export folder, as the export writes it, and is read only when
+			' data import is checked.
+			sImportFile = m_sFolder & "AutoId\" & ModPubFunc.ReplaceFileName(oNode.GetAttribute("name")) & ".xls"
 			If My.Computer.FileSystem.FileExists(sImportFile) Then
 				Dim oAutoIds As System.Xml.XmlNodeList
 				Dim oAutoId As System.Xml.XmlElement
@@ -895,9 +895,9 @@ L1:
 					Next 
 					
 					If chkImportData.Checked Then
-						' Data comes from "<RtName>数据.txt" and is imported only when the checkbox
-						' is on and the file exists.
-						sFileName = m_sFolder & ModPubFunc.ReplaceFileName(oTmp.RtName) & "数据.txt"
+						' Data comes from "Data\<RtName>.xls", as the export writes it, and is imported
+						' only when the checkbox is on and the file exists.
+						sFileName = m_sFolder & "Data\" & ModPubFunc.ReplaceFileName(oTmp.RtName) & ".xls"
 						If My.Computer.FileSystem.FileExists(sFileName) Then
 							Call ImportData(oRtTables, sFileName, oTmp.RtId, bUnique, oTmp.RtName)
 						End If

@@ -673,4 +673,79 @@ Public Class xlOperator
         m_oXl.DisplayFormulaBar = Not hideEditBox
     End Sub
 #End Region
+#Region "Data books"
+    ''' <summary>Writes records into a new book saved as fileName, a sheet each of shNames: data holds, in that order, each
+    ''' sheet's values (a 1-based [rows, columns] array, the field names in row 1) and its columns' BLOB flags.</summary>
+    Public Sub PopExportExl(ByVal fileName As String, ByVal shNames As List(Of String), ByVal data As ArrayList)
+        Dim wb As Workbook = m_oXl.Workbooks.Add()
+        For i As Integer = 0 To shNames.Count - 1
+            WriteSheet(wb, i + 1, shNames(i), CType(data(2 * i), Array), 1)
+        Next
+        wb.SaveAs(fileName)
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Writes one sheet's records (data: its values, then its BLOB flags) into sheet iSheet of the book fileName,
+    ''' named shName, from row iStartRowIndex on; the book is made when it is not there.</summary>
+    Public Sub PopExportExl(ByVal fileName As String, ByVal shName As String, ByVal iSheet As Integer, ByVal data As ArrayList, ByVal iStartRowIndex As Integer)
+        Dim wb As Workbook = If(IO.File.Exists(fileName), m_oXl.Workbooks.Open(fileName), m_oXl.Workbooks.Add())
+        WriteSheet(wb, iSheet, shName, CType(data(0), Array), iStartRowIndex)
+        wb.SaveAs(fileName)
+        wb.Close(False)
+    End Sub
+
+    Private Sub WriteSheet(ByVal wb As Workbook, ByVal iSheet As Integer, ByVal shName As String, ByVal values As Array, ByVal r1 As Integer)
+        While wb.Worksheets.Count < iSheet
+            wb.Worksheets.Add(After:=wb.Worksheets(wb.Worksheets.Count))
+        End While
+        Dim sh As Worksheet = CType(wb.Worksheets(iSheet), Worksheet)
+        sh.Name = shName
+        sh.Range(sh.Cells(r1, 1), sh.Cells(r1 + values.GetLength(0) - 1, values.GetLength(1))).Value2 = values
+    End Sub
+
+    ''' <summary>Reads the book fileName as the core imports it: shNames gets its sheets' names, data each sheet's values (a
+    ''' 1-based [rows, columns] array, the field names in row 1) and, last, a sheet of the distinct keys of their records.
+    ''' rcIds names the key field and then the keys already in the database (empty: the case id, no keys); the records
+    ''' of those keys are left out.</summary>
+    Public Sub PopImportData(ByVal fileName As String, ByVal rcIds As String, ByRef shNames As List(Of String), ByRef data As Array)
+        Dim oldKeys As String() = rcIds.Split(","c)
+        Dim keyName As String = If(rcIds = "", DBPub.GetSysFldName(CESEnum_SysFld.SysRcId), oldKeys(0))
+        Dim keys As New List(Of String)
+        Dim sheets As New List(Of Object)
+        shNames = New List(Of String)
+        Dim wb As Workbook = m_oXl.Workbooks.Open(fileName, ReadOnly:=True)
+        Try
+            For Each sh As Worksheet In wb.Worksheets
+                Dim values As Array = CType(sh.UsedRange.Value2, Array)
+                Dim cols As Integer = values.GetLength(1)
+                Dim kc As Integer = Enumerable.Range(1, cols).FirstOrDefault(Function(c) String.Equals(CStr(values(1, c)), keyName, StringComparison.OrdinalIgnoreCase))
+                Dim rows As New List(Of Integer) From {1}
+                For r As Integer = 2 To values.GetLength(0)
+                    Dim key As String = If(kc = 0, Nothing, CStr(values(r, kc)))
+                    If key IsNot Nothing AndAlso Array.IndexOf(oldKeys, key, 1) > 0 Then Continue For
+                    rows.Add(r)
+                    If key IsNot Nothing AndAlso Not keys.Contains(key) Then keys.Add(key)
+                Next
+                Dim kept As Array = Array.CreateInstance(GetType(Object), {rows.Count, cols}, {1, 1})
+                For r As Integer = 1 To rows.Count
+                    For c As Integer = 1 To cols
+                        kept(r, c) = values(rows(r - 1), c)
+                    Next
+                Next
+                shNames.Add(sh.Name)
+                sheets.Add(kept)
+            Next
+        Finally
+            wb.Close(False)
+        End Try
+        Dim ids As Array = Array.CreateInstance(GetType(Object), {keys.Count + 1, 1}, {1, 1})
+        ids(1, 1) = keyName
+        For i As Integer = 0 To keys.Count - 1
+            ids(i + 2, 1) = keys(i)
+        Next
+        shNames.Add(keyName)
+        sheets.Add(ids)
+        data = sheets.ToArray()
+    End Sub
+#End Region
 End Class

@@ -158,6 +158,7 @@ namespace ES_Tests
             table.RtId = t.RtId;
             ESRtField f = new ESRtField();
             f.Name = "Item";
+            f.RealName = f.Name;
             f.BaseType = CESEnum_BaseType.esBaseTypeString;
             f.L = 50;
             f.RtId = t.RtId;

@@ -8,19 +8,27 @@ Public Class TemplateExportTests
         Me.db = db
     End Sub
 
-    ''' <summary>Exporting a template writes its workbook and its spec (the core's, encrypted by ESDm's ModEncrypt) into a
-    ''' folder of its name (the administrator's template list: the user as the facade loads it); once the template is
-    ''' deleted, the import of that spec (picked, OK) makes it again: its number and name, its workbook, its table with its
-    ''' fields, its rule and its workflow.</summary>
+    ''' <summary>Exporting a template with its data writes its workbook, its spec (the core's, encrypted by ESDm's
+    ''' ModEncrypt) and its records (through the add-in's operator on the host) into a folder of its name (the
+    ''' administrator's template list: the user as the facade loads it); once the template is deleted, the import of that
+    ''' spec with its data (picked, OK) makes it again: its number and name, its workbook, its table with its fields and
+    ''' record, its rule and its workflow.</summary>
     <Fact>
     Public Sub ExportedTemplateIsImportedBackAfterItsDeletion()
         Dim admin As ESUser = db.NewUserInRole("Pw-12345", "Administrators")
         Dim st As CESTypeConnState = db.As(admin)
-        ' The facade made and started on the signed-in user's connection, as the add-in's outerLogin does.
-        gModule.g_newConnState = st
-        Call New CveltaVia(Nothing).Init(st, "", "", 0, 0, "", False, 1, New AddinOperator())
+        ' The add-in loaded by its host, signed in behind the licence as the desktop client signs it in: the facade's
+        ' operator is the add-in's xlOperator on that host.
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
+            k.SetValue("LoadBehavior", 3)
+        End Using
+        Dim xl As Object = CreateObject("Excel.Application")
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
+        Assert.True(xl.COMAddIns.Item("JalbeLia.Connect").Object.outerLogin(New SignedInClient(st)))
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(st, table)
+        ' A record of its table, as a case's save writes it.
+        EsDatabase.Exec(db.Dba(), String.Format("insert into {1} (ExcelServerRcId, ExcelServerRtId, ExcelServerRn, ExcelServerCn, Item) values ('rc{0}', '{0}', 1, 1, 'Bolts')", tmp.RtId, table.Name))
         ' The template's workbook, as the designer's save stores it.
         Dim bytes As Byte() = {80, 75, 5, 6, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0}
         Dim book As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("book") & ".xlsx")
@@ -41,7 +49,10 @@ Public Class TemplateExportTests
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("export")), seen As New List(Of String)
         Dim export As New frmDgn_TmpExport()
         DesignerDialogTests.Drive(export, Sub() export.ShowAndReturn(tmp.RtId, dir),
-              Sub() CType(export.Controls.Find("cmdOk", True).Single(), Button).PerformClick(), seen)
+              Sub()
+                  CType(export.Controls.Find("chkData", True).Single(), CheckBox).Checked = True
+                  CType(export.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+              End Sub, seen)
         ' Only the export's closing message.
         Assert.Equal({": 导出完成。: OK"}, seen)
         Dim folder As String = IO.Path.Combine(dir, tmp.Name)
@@ -56,6 +67,7 @@ Public Class TemplateExportTests
         Dim failed As String = Nothing, results As New List(Of String)
         DesignerDialogTests.Drive(import, Sub() result = import.ShowAndReturn(path:=IO.Path.Combine(folder, tmp.Name & ".xml").Replace("/", "\")),
               Sub()
+                  CType(import.Controls.Find("chkImportData", True).Single(), CheckBox).Checked = True
                   CType(import.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
                   failed = import.Controls.Find("txtErr", True).Single().Text
                   Dim grd As Ocx11.MyGrid = CType(import.Controls.Find("grdResult", True).Single(), Ocx11.MyGrid)
@@ -78,6 +90,11 @@ Public Class TemplateExportTests
         Dim imported As ESRtTable = tables.GetAll(back.RtId).Item(table.Name)
         Assert.True(imported.Created)
         Assert.Equal({"Item"}, imported.Fields.Cast(Of ESRtField).Select(Function(f) f.Name))
+        Dim data As New IDBAccessor()
+        Assert.True(tables.GetRtData(data, back.RtId, tables.GetAll(back.RtId)), tables.ErrDescription)
+        Dim rs As IESRecordset = data.get_rsListItem(0)
+        Assert.Equal(1, rs.rowCount)
+        Assert.Equal("Bolts", rs.fields(0, ""))
         Dim filter As New CESType_FilterRule With {.rtIds = back.RtId}
         Dim ruleRepo As New cRuleBaseRepo()
         ruleRepo.Connect(st, "", "")
@@ -88,14 +105,17 @@ Public Class TemplateExportTests
     End Sub
 End Class
 
-''' <summary>The add-in's operator as the facade holds it (g_oOperator), whose Host is the signed-in desktop client: told to
-''' read the globals again (the recent templates) after an import.</summary>
-Public Class AddinOperator
-    Public ReadOnly Property Host As AddinOperator
-        Get
-            Return Me
-        End Get
-    End Property
+''' <summary>The desktop client signed in behind the licence, as the add-in's outerLogin takes it: its session (InitParams),
+''' the add-in's operator handed to it, and the globals it reads again after an import.</summary>
+Public Class SignedInClient
+    Public Sub New(conn As CESTypeConnState)
+        InitParams = Newtonsoft.Json.JsonConvert.SerializeObject(New With {.conn = conn, .xlhost = 1})
+    End Sub
+
+    Public Property InitParams As String
+
+    Public Sub SetExcelOpt(opt As Object)
+    End Sub
 
     Public Sub UpdateGlobalVariable()
     End Sub
