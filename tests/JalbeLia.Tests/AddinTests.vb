@@ -26,7 +26,7 @@ Public Class AddinTests
     End Sub
 
     ''' <summary>A new host with the add-in registered to load at start (LoadBehavior 3).</summary>
-    Friend Shared Function StartHost(ByRef addIn As COMAddIn) As Excel.Application
+    Public Shared Function StartHost(ByRef addIn As COMAddIn) As Excel.Application
         Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
             k.SetValue("LoadBehavior", 3)
         End Using

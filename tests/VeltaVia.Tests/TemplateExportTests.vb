@@ -19,12 +19,10 @@ Public Class TemplateExportTests
         Dim st As CESTypeConnState = db.As(admin)
         ' The add-in loaded by its host, signed in behind the licence as the desktop client signs it in: the facade's
         ' operator is the add-in's xlOperator on that host.
-        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
-            k.SetValue("LoadBehavior", 3)
-        End Using
-        Dim xl As Object = CreateObject("Excel.Application")
+        Dim addIn As Microsoft.Office.Core.COMAddIn = Nothing
+        JalbeLia.Tests.AddinTests.StartHost(addIn)
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Office\Excel\Addins\JalbeLia.Connect")
-        Assert.True(xl.COMAddIns.Item("JalbeLia.Connect").Object.outerLogin(New SignedInClient(st)))
+        Assert.True(CType(addIn.Object, JalbeLia.Connect).outerLogin(New JalbeLia.Tests.AddinTests.SignedInClient(st)))
         Dim table As ESRtTable = Nothing
         Dim tmp As cTmp = db.NewTemplate(st, table)
         ' A record of its table, as a case's save writes it.
@@ -102,21 +100,5 @@ Public Class TemplateExportTests
         Dim wfBack As cWorkflow = wfRepo.GetOne(back.RtId)
         Assert.Equal("Approval", wfBack.PName)
         Assert.Equal({"Fill in"}, wfBack.Tasks.Cast(Of cWfTask).Select(Function(t) t.TName))
-    End Sub
-End Class
-
-''' <summary>The desktop client signed in behind the licence, as the add-in's outerLogin takes it: its session (InitParams),
-''' the add-in's operator handed to it, and the globals it reads again after an import.</summary>
-Public Class SignedInClient
-    Public Sub New(conn As CESTypeConnState)
-        InitParams = Newtonsoft.Json.JsonConvert.SerializeObject(New With {.conn = conn, .xlhost = 1})
-    End Sub
-
-    Public Property InitParams As String
-
-    Public Sub SetExcelOpt(opt As Object)
-    End Sub
-
-    Public Sub UpdateGlobalVariable()
     End Sub
 End Class
