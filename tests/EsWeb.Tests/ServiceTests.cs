@@ -170,7 +170,8 @@ namespace EsWeb.Tests
 
         /// <summary>
         /// A user's login with the right password (the mobile site's, and the MCP login) reaches the licence check
-        /// (ESUserConnRepo.GetInitConn), which refuses it as a failed login (kLoginError), before any password check.
+        /// (ESUserConnRepo.GetInitConn), which refuses it as a failed login (kLoginError), before any password check; the app's
+        /// login the same.
         /// </summary>
         [Fact]
         public void ALoginIsRefusedByTheLicenceCheck()
@@ -187,6 +188,11 @@ namespace EsWeb.Tests
             using (var c = m_site.Client())
                 m = JObject.Parse(c.PostAsync("api/mcp/GetToken", new StringContent(JsonConvert.SerializeObject(new { loginName = u.Login, pw = "Pw-12345", db = Site.AppDb }), Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result);
             Assert.Equal(((int)CLDBCommon.CESEnum_LoginErrResult.kLoginError).ToString(), (string)m["errmsg"]);
+            // The app's login (M/LoginFromApp) from a request that names no appServer answers its refusal too.
+            string a;
+            using (var c = m_site.Client())
+                a = c.GetStringAsync("m/loginfromapp?db=" + Site.AppDb + "&uId=" + u.Login + "&pwd=Pw-12345").Result;
+            Assert.Equal((int)CLDBCommon.CESEnum_LoginErrResult.kLoginError, (int)JObject.Parse(a.Substring(1, a.Length - 2))["loginerrresult"]);
         }
     }
 }

@@ -317,7 +317,7 @@ namespace ObmeNix.Controllers
 
                 if (Login(si.Server, si.Port, db, uid, pwd, ref bChgPwdOK, ref LoginErr, loginType, RemPwd, 0, appServer,verCode,0))
                 {
-                    SaveAppServerToCookie(appServer, db);
+                    SaveAppServerToCookie(appServer ?? StateManager.AppRoot, db);
                 }              
             }
 

@@ -101,7 +101,7 @@ namespace EsWeb.Controllers
                 }
 
 
-                if (!appServer.ToLower().StartsWith("https://"))
+                if (!(appServer ?? "").ToLower().StartsWith("https://"))
                 {
                     bRedriectToHttps = true;
                 }

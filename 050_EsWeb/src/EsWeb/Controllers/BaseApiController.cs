@@ -54,15 +54,18 @@ namespace EsWeb.Controllers
     
         /// <summary>
         /// Remembers in the browser's cookies the application server the mobile site was opened from (the current one
-        /// marked 2, the others 0) and puts db first in the list of databases logged into.
+        /// marked 2, the others 0; none when the request names none) and puts db first in the list of databases logged into.
         /// </summary>
         protected void SaveAppServerToCookie(string appServer, string db = "")
         {
-            if (!appServer.EndsWith("/")) appServer += "/";
-            var servers = (WebUtility.GetAppServerCookie(this) ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
-                .Select(x => x.Split('|')[0]).Where(x => !x.Equals(appServer, StringComparison.OrdinalIgnoreCase)).Select(x => x + "|0").ToList();
-            servers.Add(appServer + (servers.Count == 0 ? "|0" : "|2"));
-            WebUtility.SetAppServerCookie(this, string.Join(",", servers));
+            if (!string.IsNullOrEmpty(appServer))
+            {
+                if (!appServer.EndsWith("/")) appServer += "/";
+                var servers = (WebUtility.GetAppServerCookie(this) ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
+                    .Select(x => x.Split('|')[0]).Where(x => !x.Equals(appServer, StringComparison.OrdinalIgnoreCase)).Select(x => x + "|0").ToList();
+                servers.Add(appServer + (servers.Count == 0 ? "|0" : "|2"));
+                WebUtility.SetAppServerCookie(this, string.Join(",", servers));
+            }
             if (string.IsNullOrEmpty(db)) return;
             var dbs = (WebUtility.GetDbCookie(this) ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
                 .Where(x => !x.Equals(db, StringComparison.OrdinalIgnoreCase));
