@@ -72,9 +72,9 @@ namespace EsWeb.Controllers
                 return;
             }
             if (pos + size > items.length) {
-                var next = items.slice(pos, items.length - 1);
-                pos = size - next.length;
-                var tmp = items.slice(0, pos);
+                var next = items.slice(pos, items.length);
+                var tmp = items.slice(0, size - next.length);
+                pos = -next.length;
                 for (var i = 0; i < tmp.length; i++)
                     next.push(tmp[i]);
                 for (var i = 0; i < next.length; i++)
