@@ -42,6 +42,12 @@ namespace EsWeb.Tests
             using (var p = Process.Start("cp", "-a \"" + Path.Combine(repo, "050_EsWeb", "src") + "\" \"" + m_root + "\"")) p.WaitForExit();
             File.WriteAllText(Path.Combine(m_root, "WebServiceConfig.config"), "<Config enableWebService=\"1\"><Security enableUserAuthentication=\"1\"><Users><User name=\""
                 + ServiceUser + "\" password=\"" + ServicePassword + "\" /></Users></Security></Config>");
+            // The site signs its tokens with the JWTSecret of this process's App.config, so the tokens minted here pass; read
+            // here first, as LoggedIn's hosting later hides App.config's settings.
+            JwtHelper.CreateToken(0);
+            string config = Path.Combine(m_root, "Web.config");
+            File.WriteAllText(config, File.ReadAllText(config).Replace("<appSettings>", "<appSettings><add key=\"JWTSecret\" value=\""
+                + System.Configuration.ConfigurationManager.AppSettings["JWTSecret"] + "\" />"));
             m_script = Path.Combine(m_root, "start-esweb.sh");
             Run("");
         }

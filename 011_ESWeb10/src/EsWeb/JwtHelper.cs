@@ -16,7 +16,17 @@ namespace EsWeb
         {
             if (secret == null)
             {
-                secret = Util.GetSetting("JWTSecret", "JWT_SECRET_PLACEHOLDER");
+                var configured = Util.GetSetting("JWTSecret", "");
+                if (string.IsNullOrEmpty(configured))
+                {
+                    var key = new byte[32];
+                    using (var rng = RandomNumberGenerator.Create())
+                    {
+                        rng.GetBytes(key);
+                    }
+                    configured = Convert.ToBase64String(key);
+                }
+                secret = configured;
             }
             return secret;
         }
