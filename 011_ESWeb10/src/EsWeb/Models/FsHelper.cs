@@ -532,8 +532,8 @@ namespace EsWeb.Models
                     builder.Port = -1;
                 }
 
-                // Every '&' in the rebuilt address is doubled, so "a=1&b=2" is sent as "a=1&&b=2".
-                string newRedirectUri = builder.ToString().Replace("&", "&&");
+                // The rebuilt address keeps each '&' as it is, so "a=1&b=2" is sent as "a=1&b=2".
+                string newRedirectUri = builder.ToString();
 
                 return newRedirectUri;
             }
