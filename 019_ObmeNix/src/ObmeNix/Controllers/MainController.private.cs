@@ -128,10 +128,10 @@ namespace ObmeNix.Controllers
             }
             foreach (ESTmpClass item in m_oListTmpClass.Where(item => item.SuperId == superId))
             {
-                s = s + "{\"text\":\"" + item.ClassName + "\",\"classid\":" + item.ClassId + ",\"path\":\"" + item.Path + "\",";
+                s = s + "{\"text\":\"" + item.ClassName + "\",\"classid\":" + item.ClassId + ",\"path\":\"" + item.Path + "\"";
                 s1 = _GetTmpClassJsonString(m_oListTmpClass, item.ClassId, forMbfunc);
                 if (s1 != "")
-                    s = s + "\"children\":[" + s1 + "]";
+                    s = s + ",\"children\":[" + s1 + "]";
                 s += "},";
             }
             if (s != "")
