@@ -47,7 +47,7 @@ namespace ObmeNix.Models
             {
                 string base64 = TencentCloudHelper.ImageToBase64(imgPath);
                 string dwResult = "";
-                dwResult = IDCardPost("ap-beijing", base64);
+                dwResult = IDCardPost("ap-beijing", base64, string.IsNullOrEmpty(FrontOrBack) ? "FRONT" : FrontOrBack.ToUpper());
                 JObject jsonBaseResult = JsonConvert.DeserializeObject<JObject>(dwResult);
                 // The JSON is read as Response, then Data inside it; the portrait and warnings
                 // come from Data, while the card fields below are read from Response itself.
@@ -215,10 +215,15 @@ namespace ObmeNix.Models
 
 
         /// <summary>
-        /// The CardSide in the payload is always "FRONT". Any non-success HTTP status makes
-        /// GetResponse throw, which the caller catches.
+        /// The CardSide in the payload is "FRONT" unless another side is given. Any non-success
+        /// HTTP status makes GetResponse throw, which the caller catches.
         /// </summary>
         public string IDCardPost(string ap, string imgBase64)
+        {
+            return IDCardPost(ap, imgBase64, "FRONT");
+        }
+
+        private string IDCardPost(string ap, string imgBase64, string cardSide)
         {
             DateTime startTime = TimeZone.CurrentTimeZone.ToLocalTime(new System.DateTime(1970, 1, 1));
             string service = "ocr";
@@ -240,7 +245,7 @@ namespace ObmeNix.Models
 
             string payloadBase64Data = JsonConvert.SerializeObject(new
             {
-                CardSide = "FRONT",
+                CardSide = cardSide,
                 ConfigBase64 = JsonConvert.SerializeObject(new { CropPortrait = true, CropIdCard = true, CopyWarn = true, BorderCheckWarn = true }),
                 ImageBase64 = imgBase64
             });
