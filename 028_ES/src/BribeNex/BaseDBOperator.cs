@@ -64,6 +64,8 @@ namespace BribeNex
 			if(m_oDba == null)
 			{
 				Console.WriteLine("m_oDba == null!!!");
+				SetErr("m_oDba == null!!!");
+				return;
 			}
 			m_bInTransTriggerByOther = false;
 			
@@ -83,7 +85,7 @@ namespace BribeNex
 
 			m_sSourceFilePath = DBHelper.GetKKWkDir(m_oConnState, "");
 			
-			// Throws if CreateDba returned null, because m_oDba is dereferenced here.
+			// m_oDba is not null here; a null result from CreateDba returned earlier.
 			this.DBMSType2 = m_oDba.DBMSType;
 		}
 		
