@@ -148,6 +148,8 @@ public class ESSignatureRepo : BOSet
             if (Int32.TryParse(sId.Trim(), out nId))
                 ids.Add(nId.ToString());
         }
+        if (ids.Count == 0)
+            return new Dictionary<int, ESSignature>();
         // The subquery picks the lowest SignId of each user, so each user contributes their oldest
         // signature row only.
         string sSql = string.Format("select SignId,UserId,SignatureName,SignatureFile from ES_Signature where SignId in (select min(SignId) from ES_Signature where UserId in ({0}) group by userId)", string.Join(",", ids));
