@@ -173,6 +173,7 @@ namespace MiviBex.Common
                 //释放资源
                 gra.Dispose();
 
+                image.Dispose();
                 image = smallImg;
             }
         }
@@ -200,6 +201,7 @@ namespace MiviBex.Common
             graphics.FillRectangle(Brushes.LightGray, new Rectangle(0, 0, width, height));
             graphics.DrawImage(image, new Rectangle(xd / 2, yd / 2, image.Width, image.Height));//把bit绘到b 指定的坐标
             graphics.Dispose();
+            image.Dispose();
             image = bitmap;
         }
     }
