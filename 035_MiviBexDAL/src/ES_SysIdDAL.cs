@@ -13,7 +13,7 @@ namespace MiviBex.DAL
         /// </summary>
         public static int GetSysId(CESEnum_SysId idName, int n, string dbName)
         {
-            string strSql = "select GetSysId(@IdName, @N)";
+            string strSql = "select " + (DBFactory.DBMSType == CLDBCommon.DBMSTypes.SQLServer ? "dbo." : "") + "GetSysId(@IdName, @N)";
             // The enum is cast to int for the IdName argument. The scalar result is read as int.
             return DBWrapper.ExecuteScalar<int>(strSql, dbName, new { IdName = (int)idName, N = n });
         }
