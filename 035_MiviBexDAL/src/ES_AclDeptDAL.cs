@@ -107,9 +107,7 @@ namespace MiviBex.DAL
             }
             catch (System.Exception err)
             {
-                // When model is null this line itself throws inside the catch, so the original
-                // error is not logged and a new exception escapes to the caller.
-                LogHelper.Error("查询 AuthId=" + model.AuthId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
+                LogHelper.Error("查询 AuthId=" + model?.AuthId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
             }
 
             return null;

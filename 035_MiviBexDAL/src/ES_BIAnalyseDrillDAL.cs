@@ -305,7 +305,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BIAnalyseDrill.Get,DrillId:" + model.DrillId + "," + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BIAnalyseDrill.Get,DrillId:" + model?.DrillId + "," + JsonConvert.SerializeObject(model), ex);
             }
             // null means either a failed query or no match, so callers cannot tell the two apart
             // from the return value.
@@ -400,7 +400,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BIAnalyseDrill.GetList,DrillId:" + model.DrillId + "," + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BIAnalyseDrill.GetList,DrillId:" + model?.DrillId + "," + JsonConvert.SerializeObject(model), ex);
             }
             // On failure this returns an empty list, unlike the view-table GetList, which returns
             // null. Callers can iterate without a null check, but a failure looks the same as "no

@@ -141,8 +141,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                // A null model reaching this catch throws here while logging.
-                LogHelper.Error("ES_BIAnalyseFilterDAL Update model:" + model.CId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BIAnalyseFilterDAL Update model:" + model?.CId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }
@@ -174,7 +173,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BIAnalyseFilterDAL Update model:" + model.CId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BIAnalyseFilterDAL Update model:" + model?.CId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

@@ -290,9 +290,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                // If model is null, model.AFId throws while logging, so a failed query with a null
-                // model escapes as an exception.
-                LogHelper.Error("ES_BIAnalyseFldDAL Get model:" + model.AFId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BIAnalyseFldDAL Get model:" + model?.AFId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }
@@ -376,7 +374,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BIAnalyseFldDAL GetList model:" + model.AFId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BIAnalyseFldDAL GetList model:" + model?.AFId + ", model JSON:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

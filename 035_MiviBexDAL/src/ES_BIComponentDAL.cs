@@ -275,7 +275,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("查询 BI组件表记录失败。CId:" + model.CId + ",查询条件:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询 BI组件表记录失败。CId:" + model?.CId + ",查询条件:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
 
             return null;
@@ -360,7 +360,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("查询 BI组件表列表记录失败。CId:" + model.CId + ",查询条件:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询 BI组件表列表记录失败。CId:" + model?.CId + ",查询条件:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
 
             return null;

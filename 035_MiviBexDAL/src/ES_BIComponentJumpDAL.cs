@@ -191,7 +191,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("查询组件联动配置表实体 CId:" + model.CId +JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("查询组件联动配置表实体 CId:" + model?.CId +JsonConvert.SerializeObject(model), e);
             }
             return null;
         }
@@ -241,7 +241,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("查询组件联动配置表实体列表 CId:" + model.CId+JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("查询组件联动配置表实体列表 CId:" + model?.CId+JsonConvert.SerializeObject(model), e);
             }
             return null;
             

@@ -191,7 +191,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("看板名称是否已存在 ObjId:" + model.ObjId +JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("看板名称是否已存在 ObjId:" + model?.ObjId +JsonConvert.SerializeObject(model), e);
             }
             return null;
         }
@@ -240,7 +240,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("分享链接是否已存在 ObjId:" + model.ObjId +JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("分享链接是否已存在 ObjId:" + model?.ObjId +JsonConvert.SerializeObject(model), e);
             }
             return null;
         }
@@ -325,7 +325,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("查询BI仪表表实体 ObjId:" + model.ObjId +JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("查询BI仪表表实体 ObjId:" + model?.ObjId +JsonConvert.SerializeObject(model), e);
             }
             return null;
         }
@@ -374,7 +374,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("查询BI仪表表实体列表 ObjId:" + model.ObjId+JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("查询BI仪表表实体列表 ObjId:" + model?.ObjId+JsonConvert.SerializeObject(model), e);
             }
             return null;
             

@@ -199,7 +199,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("获取异常区域Id：" + model.GeoId + "区域json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("获取异常区域Id：" + model?.GeoId + "区域json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned after a logged failure.
             return null;
@@ -257,7 +257,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("查询列表异常区域Id：" + model.GeoId + "区域json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询列表异常区域Id：" + model?.GeoId + "区域json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned after a logged failure.
             return null;

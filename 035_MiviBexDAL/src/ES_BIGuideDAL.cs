@@ -135,7 +135,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("获取异常线索Id：" + model.UserId + "线索json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("获取异常线索Id：" + model?.UserId + "线索json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned after a logged failure.
             return null;
@@ -165,7 +165,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("查询列表异常线索Id：" + model.UserId + "线索json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询列表异常线索Id：" + model?.UserId + "线索json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned after a logged failure.
             return null;

@@ -147,7 +147,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("获取异常联动规则Id：" + model.CId + "联动规则json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("获取异常联动规则Id：" + model?.CId + "联动规则json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned after a logged failure.
             return null;
@@ -180,7 +180,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("查询列表异常联动规则Id：" + model.CId + "联动规则json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询列表异常联动规则Id：" + model?.CId + "联动规则json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned after a logged failure.
             return null;

@@ -145,7 +145,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("TableNameIsExist ES_BITable error, model id is:" + model.TableId + "; model is: " + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("TableNameIsExist ES_BITable error, model id is:" + model?.TableId + "; model is: " + JsonConvert.SerializeObject(model), ex);
                 return null;
             }
         }
@@ -195,7 +195,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("get ES_BITable error,model id is:" + model.TableId + " model is: " + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("get ES_BITable error,model id is:" + model?.TableId + " model is: " + JsonConvert.SerializeObject(model), ex);
                 return null;
             }
         }
@@ -226,7 +226,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("get ES_BITable error,model id is:" + model.TableId + " model is: " + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("get ES_BITable error,model id is:" + model?.TableId + " model is: " + JsonConvert.SerializeObject(model), ex);
                 return null;
             }
         }

@@ -236,7 +236,7 @@ from ES_BITableField A left join ES_DataField   B on A.FldId = B.Id where 1=1 ")
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableField error,model id is:" + model.TableFldId + " model is: " + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableField error,model id is:" + model?.TableFldId + " model is: " + JsonConvert.SerializeObject(model), ex);
                 return null;
             }
         }
@@ -270,7 +270,7 @@ from ES_BITableField A left join ES_DataField   B on A.FldId = B.Id where 1=1 ")
             }
             catch (Exception ex)
             {
-                LogHelper.Error("GetList ES_BITableField error,model id is:" + model.TableFldId + " model is: " + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("GetList ES_BITableField error,model id is:" + model?.TableFldId + " model is: " + JsonConvert.SerializeObject(model), ex);
                 return null;
             }
         }

@@ -145,7 +145,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BITableGeoMatchDAL.Get执行异常，TableFldId=" + model.TableFldId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BITableGeoMatchDAL.Get执行异常，TableFldId=" + model?.TableFldId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }
@@ -174,7 +174,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BITableGeoMatchDAL.Get执行异常，TableFldId=" + model.TableFldId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BITableGeoMatchDAL.Get执行异常，TableFldId=" + model?.TableFldId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // A failed query yields null, not an empty list, so callers must check for null before
             // iterating.

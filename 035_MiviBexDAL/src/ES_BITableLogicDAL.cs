@@ -179,7 +179,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BITableLogicDAL.Get执行异常，LogicId=" + model.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BITableLogicDAL.Get执行异常，LogicId=" + model?.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }
@@ -238,7 +238,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BITableLogicDAL.Get执行异常，LogicId=" + model.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BITableLogicDAL.Get执行异常，LogicId=" + model?.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

@@ -159,7 +159,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BITableLogicFldDAL.Get执行异常，LogicId=" + model.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BITableLogicFldDAL.Get执行异常，LogicId=" + model?.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }
@@ -188,7 +188,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_BITableLogicFldDAL.Get执行异常，LogicId=" + model.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_BITableLogicFldDAL.Get执行异常，LogicId=" + model?.LogicId + "，传入参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

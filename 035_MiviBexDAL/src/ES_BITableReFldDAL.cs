@@ -176,7 +176,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableReFld error. model:" + model.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableReFld error. model:" + model?.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned when the call fails, as well as when the helper finds no row.
             return null;
@@ -210,7 +210,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableReFld error. model:" + model.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableReFld error. model:" + model?.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned on failure, not an empty list, so callers must tell the two cases
             // apart.

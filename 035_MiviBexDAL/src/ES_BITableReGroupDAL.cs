@@ -195,7 +195,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableReGroup error. model:" + model.GroupId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableReGroup error. model:" + model?.GroupId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned when the call fails and when no row is found.
             return null;
@@ -232,7 +232,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableReGroup error. model:" + model.GroupId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableReGroup error. model:" + model?.GroupId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null is returned on failure, not an empty list.
             return null;

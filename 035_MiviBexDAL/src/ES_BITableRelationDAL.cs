@@ -209,7 +209,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableRelation error. model:" + model.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableRelation error. model:" + model?.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }
@@ -286,7 +286,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("Get ES_BITableRelation error. model:" + model.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("Get ES_BITableRelation error. model:" + model?.ReId + ". json:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null here means the query failed, while an empty list means nothing matched.
             return null;

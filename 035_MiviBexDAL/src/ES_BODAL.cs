@@ -200,7 +200,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                MiviBex.Common.LogHelper.Error("Table: ES_BO, Type: Get, Id=" + model.ObjId + ", Data:" + JsonConvert.SerializeObject(model), ex);
+                MiviBex.Common.LogHelper.Error("Table: ES_BO, Type: Get, Id=" + model?.ObjId + ", Data:" + JsonConvert.SerializeObject(model), ex);
             }
 
             // Returns null both when a query fails and, presumably, when nothing is found.
@@ -260,7 +260,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                MiviBex.Common.LogHelper.Error("Table: ES_BO, Type: Get, Id=" + model.ObjId + ", Data:" + JsonConvert.SerializeObject(model), ex);
+                MiviBex.Common.LogHelper.Error("Table: ES_BO, Type: Get, Id=" + model?.ObjId + ", Data:" + JsonConvert.SerializeObject(model), ex);
             }
 
             // Returns null after a logged failure, so callers must tell this apart from an empty

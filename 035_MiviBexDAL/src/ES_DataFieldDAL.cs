@@ -237,7 +237,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                MiviBex.Common.LogHelper.Error("Table: ES_DataField, Type: Get, Id=" + model.FldId + ", Data:" + JsonConvert.SerializeObject(model), ex);
+                MiviBex.Common.LogHelper.Error("Table: ES_DataField, Type: Get, Id=" + model?.FldId + ", Data:" + JsonConvert.SerializeObject(model), ex);
             }
 
             return null;
@@ -309,7 +309,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                MiviBex.Common.LogHelper.Error("Table: ES_DataField, Type: Get, Id=" + model.FldId + ", Data:" + JsonConvert.SerializeObject(model), ex);
+                MiviBex.Common.LogHelper.Error("Table: ES_DataField, Type: Get, Id=" + model?.FldId + ", Data:" + JsonConvert.SerializeObject(model), ex);
             }
 
             return null;

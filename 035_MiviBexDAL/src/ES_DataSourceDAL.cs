@@ -96,9 +96,9 @@ namespace MiviBex.DAL
             }
             catch (System.Exception err)
             {
-                // A null model makes this line throw inside the catch; unlike the other classes,
-                // the model is not serialized here, which keeps Pwd out of the log.
-                LogHelper.Error("查询 DsId=" + model.DsId + " 时发生错误 ", err);
+                // Unlike the other classes, the model is not serialized here, which keeps Pwd out
+                // of the log.
+                LogHelper.Error("查询 DsId=" + model?.DsId + " 时发生错误 ", err);
             }
 
             return null;

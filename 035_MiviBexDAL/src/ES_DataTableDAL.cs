@@ -353,7 +353,7 @@ FROM   [ES_DataTable] where 1=1 ");
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_DataTableDAL.GetList(model.DtId=" + model.DtId + ",model=" + JsonConvert.SerializeObject(model) , ex);
+                LogHelper.Error("ES_DataTableDAL.GetList(model.DtId=" + model?.DtId + ",model=" + JsonConvert.SerializeObject(model) , ex);
             }
             // A null return means the query failed. It is distinct from an empty list, which means
             // no rows matched.

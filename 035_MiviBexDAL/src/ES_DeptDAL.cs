@@ -84,9 +84,7 @@ namespace MiviBex.DAL
             }
             catch (System.Exception err)
             {
-                // model.DeptId is read with no null check, so a null model throws here inside the
-                // catch.
-                LogHelper.Error("查询 DeptId=" + model.DeptId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
+                LogHelper.Error("查询 DeptId=" + model?.DeptId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
             }
 
             return null;

@@ -103,8 +103,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                // The log line reads model.UserId, so a null model throws inside the catch.
-                LogHelper.Error("[MiviBex.DAL.ES_DtDesignAclDAL.Get]UserId:" + model.UserId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("[MiviBex.DAL.ES_DtDesignAclDAL.Get]UserId:" + model?.UserId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
             }
             return null;
         }
@@ -127,7 +126,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_DtDesignAclDAL.GetList]UserId:" + model.UserId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("[MiviBex.DAL.ES_DtDesignAclDAL.GetList]UserId:" + model?.UserId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
             }
             return null;
         }

@@ -48,9 +48,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                // With a null model this dereference throws from the catch block, so the error
-                // escapes instead of yielding null.
-                LogHelper.Error("[MiviBex.DAL.ES_FillStdDAL.Get]StdId:" + model.StdId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("[MiviBex.DAL.ES_FillStdDAL.Get]StdId:" + model?.StdId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
             }
             return null;
         }
@@ -85,8 +83,7 @@ namespace MiviBex.DAL
             }
             catch (Exception e)
             {
-                // Same as Get: a null model makes this log line throw.
-                LogHelper.Error("[MiviBex.DAL.ES_FillStdDAL.GetList]StdId:" + model.StdId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
+                LogHelper.Error("[MiviBex.DAL.ES_FillStdDAL.GetList]StdId:" + model?.StdId + ",Argument:" + Newtonsoft.Json.JsonConvert.SerializeObject(model), e);
             }
             return null;
         }

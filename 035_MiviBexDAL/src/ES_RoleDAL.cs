@@ -116,9 +116,7 @@ namespace MiviBex.DAL
             }
             catch (System.Exception err)
             {
-                // model.RoleId is read with no null check, so a null model throws here while the
-                // first error is being handled.
-                LogHelper.Error("查询 RoleId=" + model.RoleId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
+                LogHelper.Error("查询 RoleId=" + model?.RoleId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
             }
 
             return null;
@@ -218,10 +216,7 @@ namespace MiviBex.DAL
             }
             catch (System.Exception err)
             {
-                // Unlike ES_DeptDAL.GetList, this message reads model.RoleId, so a null model
-                // (legal for this method) throws here inside the catch instead of logging the
-                // error.
-                LogHelper.Error("查询 RoleId=" + model.RoleId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
+                LogHelper.Error("查询 RoleId=" + model?.RoleId + " 时发生错误 " + Newtonsoft.Json.JsonConvert.SerializeObject(model), err);
             }
             return null;
         }

@@ -128,7 +128,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_RtfStdDAL.Get]StdId=" + model.StdId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("[MiviBex.DAL.ES_RtfStdDAL.Get]StdId=" + model?.StdId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Reached only after a logged failure, so callers must treat null as "lookup failed",
             // not as "no match".
@@ -240,7 +240,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_RtfStdDAL.GetList]StdId=" + model.StdId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("[MiviBex.DAL.ES_RtfStdDAL.GetList]StdId=" + model?.StdId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

@@ -288,7 +288,7 @@ namespace MiviBex.DAL
             {
                 // When the model is null, the message logs RtfId as 0 and the serialized request
                 // as null, so a logged 0 does not prove a sample was sent.
-                LogHelper.Error("查询单个ES_Rtfs信息报错，RtfId="+ (model == null ? 0 : model.RtfId) + ",Request=" + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询单个ES_Rtfs信息报错，RtfId="+ (model == null ? 0 : model?.RtfId) + ",Request=" + JsonConvert.SerializeObject(model), ex);
             }
             // This point is reached only after an exception. Callers must treat null as "lookup
             // failed or nothing found" and check for it before use.
@@ -558,7 +558,7 @@ namespace MiviBex.DAL
             {
                 // The log records the full serialized sample, so it shows which fields were set
                 // when the failure happened.
-                LogHelper.Error("查询ES_Rtfs列表报错，RtfId=" + (model == null ? 0 : model.RtfId) + ",Request=" + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("查询ES_Rtfs列表报错，RtfId=" + (model == null ? 0 : model?.RtfId) + ",Request=" + JsonConvert.SerializeObject(model), ex);
             }
             // Unlike GetListByObjId, a failure here returns null and not an empty list. Callers
             // that loop over the result need a null check.

@@ -63,7 +63,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_RuleFillDAL.Get]ruleId=" + model.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("[MiviBex.DAL.ES_RuleFillDAL.Get]ruleId=" + model?.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null after a logged exception, so callers must check before use.
             return null;
@@ -115,7 +115,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_RuleFillDAL.GetList]ruleId=" + model.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("[MiviBex.DAL.ES_RuleFillDAL.GetList]ruleId=" + model?.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

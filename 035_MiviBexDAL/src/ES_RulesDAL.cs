@@ -119,7 +119,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_RulesDAL.Get]ruleId=" + model.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("[MiviBex.DAL.ES_RulesDAL.Get]ruleId=" + model?.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             // Null signals a logged failure.
             return null;
@@ -223,7 +223,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("[MiviBex.DAL.ES_RulesDAL.GetList]ruleId=" + model.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("[MiviBex.DAL.ES_RulesDAL.GetList]ruleId=" + model?.RuleId + ",model=" + Newtonsoft.Json.JsonConvert.SerializeObject(model), ex);
             }
             return null;
         }

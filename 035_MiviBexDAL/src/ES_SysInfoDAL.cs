@@ -160,7 +160,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_SysInfoDAL.GetList(model.Id=" + model.Id + ",model=" + JsonConvert.SerializeObject(model) , ex);
+                LogHelper.Error("ES_SysInfoDAL.GetList(model.Id=" + model?.Id + ",model=" + JsonConvert.SerializeObject(model) , ex);
             }
             // A null return means the query failed, not that no row matched.
             return null;

@@ -235,10 +235,8 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                // With a null model this line reads model.RtId and throws inside the catch, so the
-                // error escapes instead of returning null. ToLogJson is used here rather than a
-                // plain serialize so RtPwd stays out of the log.
-                LogHelper.Error("Get 数据访问类出错！【model.RtId：" + model.RtId + "】【参数：" + ToLogJson(model) + "】", ex);
+                // ToLogJson is used here rather than a plain serialize so RtPwd stays out of the log.
+                LogHelper.Error("Get 数据访问类出错！【model.RtId：" + model?.RtId + "】【参数：" + ToLogJson(model) + "】", ex);
                 return null;
             }
         }
@@ -454,7 +452,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("GetList 数据访问类出错！【model.RtId：" + model.RtId + "】【参数：" + ToLogJson(model) + "】", ex);
+                LogHelper.Error("GetList 数据访问类出错！【model.RtId：" + model?.RtId + "】【参数：" + ToLogJson(model) + "】", ex);
                 return null;
             }
         }

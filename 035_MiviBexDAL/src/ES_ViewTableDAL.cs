@@ -267,7 +267,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_ViewTable.Get,DtId:" + model.DtId + "," + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_ViewTable.Get,DtId:" + model?.DtId + "," + JsonConvert.SerializeObject(model), ex);
             }
             // null means either that the query failed or that nothing matched. Callers must handle
             // null in both cases.
@@ -356,7 +356,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                LogHelper.Error("ES_ViewTable.GetList,DtId:" + model.DtId + "," + JsonConvert.SerializeObject(model), ex);
+                LogHelper.Error("ES_ViewTable.GetList,DtId:" + (model != null ? model.DtId.ToString() : "") + "," + JsonConvert.SerializeObject(model), ex);
             }
             // On failure this returns null, not an empty list. Callers that iterate the result
             // must check for null first.

@@ -184,8 +184,7 @@ namespace MiviBex.DAL
             }
             catch (Exception ex)
             {
-                // Reads model.TId, so with a null model the catch block itself throws.
-                LogHelper.Error("Get 数据访问类出错！【model.TId：" + model.TId + "】【参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model) + "】", ex);
+                LogHelper.Error("Get 数据访问类出错！【model.TId：" + model?.TId + "】【参数：" + Newtonsoft.Json.JsonConvert.SerializeObject(model) + "】", ex);
                 return null;
             }
         }
