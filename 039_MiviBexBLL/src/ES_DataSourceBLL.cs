@@ -242,9 +242,9 @@ namespace MiviBex.BLL
             }
 
 
-            // The path is ResourceRoot joined directly to the file name, not to the Excel folder
-            // created above, and the full path is stored as the DataSrc.
-            string fileFullPath = ConfigHelper.GetValue("ResourceRoot") + filePath;
+            // The path is the Excel folder created above joined to the file name, and the full
+            // path is stored as the DataSrc.
+            string fileFullPath = ConfigHelper.GetValue("ResourceRoot") + "/Resource/原始数据/Excel/" + filePath;
             file.SaveAs(fileFullPath);
 
             ds.DataSrc = fileFullPath;
