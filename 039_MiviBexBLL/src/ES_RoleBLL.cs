@@ -61,7 +61,7 @@ namespace MiviBex.BLL
         /// </summary>
         public static string GetRoleClassZNode(int[] selRoleIds)
         {
-            var nodes = GetList(null).Select(n => new
+            var nodes = (GetList(null) ?? new List<ES_RoleModel>()).Select(n => new
             {
                 id = n.RoleId,
                 pId = n.ClassId,

@@ -75,7 +75,7 @@ namespace MiviBex.BLL
 		{
 			// Passing null asks for the full list, so the whole category tree is exported with
 			// every node open and checkable.
-			var list = GetList(null).Select(b => new
+			var list = (GetList(null) ?? new List<ES_TmpClassModel>()).Select(b => new
 			{
 				Id = b.ClassId,
 				pId = b.SuperId,
