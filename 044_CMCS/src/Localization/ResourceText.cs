@@ -23,6 +23,7 @@ namespace Localization
                 CultureInfo currentCultureInfo = Thread.CurrentThread.CurrentUICulture;
                 // Cache key is culture name plus resource key, so each UI culture keeps its own
                 // cached text; missing keys are cached as "No Key" text too.
+                lock (localValue)
                 if (!localValue.TryGetValue((currentCultureInfo.Name + key), out val))
                 {
                     val = resManager.GetString(key, currentCultureInfo);
@@ -30,8 +31,7 @@ namespace Localization
                     {
                         val = "No Key" + key;
                     }
-                    // The dictionary is unsynchronized; concurrent first lookups can make Add
-                    // throw, which the catch turns into the "No Key" text.
+                    // The dictionary is read and filled only while its lock is held.
                     localValue.Add((currentCultureInfo.Name + key), val);
                 }
 				return val;
