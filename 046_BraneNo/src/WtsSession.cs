@@ -48,6 +48,23 @@ internal class WtsSession
     [DllImport("Wtsapi32.dll")]
     static extern bool WTSFreeMemory(IntPtr pMemory);
 
+    [DllImport("Wtsapi32.dll")]
+    static extern IntPtr WTSOpenServer(string pServerName);
+
+    [DllImport("Wtsapi32.dll")]
+    static extern void WTSCloseServer(IntPtr hServer);
+
+    [DllImport("Wtsapi32.dll")]
+    static extern bool WTSEnumerateSessions(IntPtr hServer, int reserved, int version, ref IntPtr ppSessionInfo, ref int pCount);
+
+    [StructLayout(LayoutKind.Sequential)]
+    private struct WtsSessionInfoEntry
+    {
+        public int SessionId;
+        public IntPtr pWinStationName;
+        public int State;
+    }
+
     private WtsSession()
     {
     }
@@ -83,19 +100,38 @@ internal class WtsSession
     /// </summary>
     public static int GetSessionId(string strServerName, string strUserName)
     {
-        IntPtr ptrUserState = IntPtr.Zero;
-        int nReturnedSize = 0;
+        IntPtr hServer = string.IsNullOrEmpty(strServerName) ? IntPtr.Zero : WTSOpenServer(strServerName);
+        IntPtr ptrSessions = IntPtr.Zero;
+        int nCount = 0;
         int nSession = 0;
-        // The non-short-circuit & evaluates both sides; the size test reads the value set by the
-        // call.
-        if (WTSQueryUserConfig(strServerName,
-            strUserName,
-            WtsInfoClass.WTSSessionInfo,
-            ref ptrUserState,
-            ref nReturnedSize) & nReturnedSize > 1)
+        // Enumerate the sessions on the server and match each session's user name.
+        if (WTSEnumerateSessions(hServer, 0, 1, ref ptrSessions, ref nCount))
         {
-            nSession = Marshal.ReadInt32(ptrUserState);
-            WTSFreeMemory(ptrUserState);
+            int nEntrySize = Marshal.SizeOf(typeof(WtsSessionInfoEntry));
+            for (int i = 0; i < nCount; i++)
+            {
+                WtsSessionInfoEntry entry = (WtsSessionInfoEntry)Marshal.PtrToStructure(
+                    new IntPtr(ptrSessions.ToInt64() + (long)i * nEntrySize), typeof(WtsSessionInfoEntry));
+                IntPtr ptrUserState = IntPtr.Zero;
+                int nReturnedSize = 0;
+                if (WTSQuerySessionInformation(hServer, entry.SessionId, WtsInfoClass.WTSUserName,
+                    ref ptrUserState, ref nReturnedSize))
+                {
+                    bool bMatch = string.Equals(Marshal.PtrToStringAnsi(ptrUserState), strUserName,
+                        StringComparison.OrdinalIgnoreCase);
+                    WTSFreeMemory(ptrUserState);
+                    if (bMatch)
+                    {
+                        nSession = entry.SessionId;
+                        break;
+                    }
+                }
+            }
+            WTSFreeMemory(ptrSessions);
+        }
+        if (hServer != IntPtr.Zero)
+        {
+            WTSCloseServer(hServer);
         }
         // Returns 0 when the query fails, which is indistinguishable from session 0.
         return nSession;
