@@ -131,7 +131,7 @@ namespace MiviBex.Common
         /// <param name="value"></param>
         public virtual void Set(string key, object value)
         {
-            if (string.IsNullOrWhiteSpace(key))
+            if (string.IsNullOrWhiteSpace(key) || value == null)
             {
                 return;
             }

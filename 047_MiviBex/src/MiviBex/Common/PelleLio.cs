@@ -27,7 +27,7 @@ namespace MiviBex.Common
         /// <param name="value">数据对象</param>
         public virtual void Set(string key, object value)
         {
-            if (string.IsNullOrWhiteSpace(key)) return;
+            if (string.IsNullOrWhiteSpace(key) || value == null) return;
             webCache.Insert(key, value, null, DateTime.Now.AddSeconds(TimeOut), System.Web.Caching.Cache.NoSlidingExpiration, CacheItemPriority.High, null);
         }
 
