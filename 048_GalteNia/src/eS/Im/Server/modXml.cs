@@ -38,19 +38,19 @@ namespace eS.Im.Server
                     XmlNodeList oServers = rootNode.SelectNodes("Server");
                     XmlElement oServer;
                     XmlElement oMethod;
-                    // Each Server is read in turn and url is overwritten by each one, so the last
-                    // Server element decides the final url, even one that was skipped.
+                    // Each Server is read in turn; url is taken only from a Server that enables
+                    // one of the methods, the last such Server deciding the final url.
                     for (int i = 0; i < oServers.Count; i++)
                     {
                         oServer = (XmlElement)oServers.Item(i);
-                        url = oServer.GetAttribute("url");
-                        if (String.IsNullOrEmpty(url))
+                        string sUrl = oServer.GetAttribute("url");
+                        if (String.IsNullOrEmpty(sUrl))
                         {
                             continue;
                         }
                         // A Server whose url does not contain "allow" (any case) is skipped for
-                        // method detection, but its url still stays in the output.
-                        if (url.ToLower().IndexOf("allow") == -1)
+                        // method detection, and its url is not used.
+                        if (sUrl.ToLower().IndexOf("allow") == -1)
                         {
                             continue;
                         }
@@ -69,9 +69,14 @@ namespace eS.Im.Server
                         {
                             useReminder = oMethod.GetAttribute("name").ToLower() == modWebService.cstMethod_SendReminder.ToLower();
                         }
+                        string sName = oMethod.GetAttribute("name").ToLower();
+                        if (sName == modWebService.cstMethod_submitwi.ToLower() || sName == modWebService.cstMethod_SendReminder.ToLower())
+                        {
+                            url = sUrl;
+                        }
                     }
-                    // This also fires when there is no Server element or when the last one has an
-                    // empty url.
+                    // This also fires when there is no Server element or when no Server enables a
+                    // method.
                     if (String.IsNullOrEmpty(url))
                     {
                         throw new Exception("移动端开放接口配置文件url属性未提供！");
