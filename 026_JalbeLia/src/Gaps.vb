@@ -1,15 +1,3 @@
-''' <summary>What the desktop client hands the add-in at login (ConnectBase.outerLogin reads it from its JSON).</summary>
-Friend Class InitParams
-    Public conn As CESTypeConnState
-    Public appPath As String
-    Public cmdxml As String
-    Public scax As String
-    Public xlformat As Integer
-    Public xlhost As Integer
-    Public ES2011useDpi As Boolean
-    Public ES2011fDpi As Single
-End Class
-
 ''' <summary>The add-in's operator as the desktop client calls it (JalbeLiaOperator, ProgId JalbeLia.xlOperator).</summary>
 Public Interface IJalbeLiaOperator
     ReadOnly Property IsEqualOrGreaterExcel2007() As Boolean
@@ -150,7 +138,6 @@ Friend NotInheritable Class KeyboardHelper
     End Sub
 End Class
 
-''' <summary>The ribbon's top menus whose items the add-in fills at run time (TopMenu_2, TopMenu_3 in the ribbon's state).</summary>
 ''' <summary>The host's built-in menu commands that the add-in locks (ExcelAddin.dealExlMenu), by their control ids in the
 ''' host's command bars.</summary>
 Friend Enum CESEnum_ExlMenu
@@ -175,6 +162,7 @@ Friend Enum CESEnum_ExlMenu
     viewCode
 End Enum
 
+''' <summary>The ribbon's top menus whose items the add-in fills at run time (TopMenu_2, TopMenu_3 in the ribbon's state).</summary>
 Friend Enum CESEnum_TopMenu
     Reports = 2
     Design = 3
