@@ -266,14 +266,12 @@ Public Class xlOperator
     ''' <summary>The active book is shown for viewing only (the user may not change it); GetWbViewOnly returns the old
     ''' state and sets the new.</summary>
     Public Function GetWbViewOnly(ByVal value As Boolean) As Boolean
-        Dim name As String = ActiveWorkbookName
-        GetWbViewOnly = m_oViewOnly.Contains(name)
+        GetWbViewOnly = m_oViewOnly.Contains(ActiveWorkbookName)
         SetWbViewOnly(value)
     End Function
 
     Public Sub SetWbViewOnly(ByVal value As Boolean)
-        Dim name As String = ActiveWorkbookName
-        If value Then m_oViewOnly.Add(name) Else m_oViewOnly.Remove(name)
+        If value Then m_oViewOnly.Add(ActiveWorkbookName) Else m_oViewOnly.Remove(ActiveWorkbookName)
     End Sub
 
     Private ReadOnly m_oViewOnly As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
