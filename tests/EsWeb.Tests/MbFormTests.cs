@@ -35,7 +35,7 @@ namespace EsWeb.Tests
             var web = new LoggedIn(m_site, u, loginType: CESEnum_LoginType.logAndroid);
             JObject r = web.Get("api/MbForm/NewForm?rtId=" + t.RtId);
             Assert.True((int?)r["ret"] != 0, r.ToString());
-            // cESM.CaseNew reads the case's work tables under names the code leaves empty (issue 4): "table ''".
+            // cESM.CaseNew reads the case's work tables under names the code leaves empty: "table ''".
             Assert.Contains("cESM.CaseNew", (string)r["msg"]);
             Assert.Contains("table ''", (string)r["msg"]);
         }

@@ -98,8 +98,8 @@ namespace EsWeb.Tests
         }
 
         /// <summary>
-        /// Creating a case goes through the web book's NewCase to cESM's CaseNew, which the core can't run yet (issue 4:
-        /// the template's local tables stand behind hidden names): the API answers the record's error from CaseNew.
+        /// Creating a case goes through the web book's NewCase to cESM's CaseNew, which the core can't run yet
+        /// (the template's local tables stand behind hidden names): the API answers the record's error from CaseNew.
         /// </summary>
         [Fact]
         public void NewCaseAnswersTheCoresError()
