@@ -268,7 +268,7 @@ namespace EsWeb.Controllers
         /// 获取元素中第一个非空的属性值
         /// </summary>
         /// <returns>属性值，都为空时返回空串</returns>
-        private static string GetAttr_RenamedNew(System.Xml.XmlElement elem, string attrs)
+        private static string GetFirstAttr(System.Xml.XmlElement elem, string attrs)
         {
             // The names are tried in list order, and the first value that is not blank wins. For
             // example, "name,displayname,cn" returns displayname only when name is missing or
@@ -372,10 +372,10 @@ namespace EsWeb.Controllers
             List<object> usersList = new List<object>();
             for (int i = 0; i < root.ChildNodes.Count; i++)//每个节点
             {
-                // The "as" cast yields null for text or comment child nodes. GetAttr_RenamedNew
+                // The "as" cast yields null for text or comment child nodes. GetFirstAttr
                 // would then throw, so the XML root must contain only element children.
                 var chiildNode = root.ChildNodes[i] as System.Xml.XmlElement;
-                string dept_full_name = GetAttr_RenamedNew(chiildNode, "ou,department");
+                string dept_full_name = GetFirstAttr(chiildNode, "ou,department");
 
                 // Department administrators see only entries whose ou/department is in their
                 // charged list, compared by whole comma-separated item. Administrators see every
@@ -392,14 +392,14 @@ namespace EsWeb.Controllers
 
                     int deptId = 0;
 
-                    string displayName = GetAttr_RenamedNew(chiildNode, "name,displayname,cn");
+                    string displayName = GetFirstAttr(chiildNode, "name,displayname,cn");
                     // The attribute order decides which value wins when several are present. With
                     // LDUidFirst "uid" is preferred, otherwise "samaccountname". "cn" is the last
                     // fallback in both orders.
-                    string login = GetAttr_RenamedNew(chiildNode, (hs.LDUidFirst ? "uid,samaccountname,cn" : "samaccountname,cn,uid"));
-                    string mail = GetAttr_RenamedNew(chiildNode, "mail");
-                    string mobilePhone = GetAttr_RenamedNew(chiildNode, "telephonenumber,mobile");
-                    string userpassword = GetAttr_RenamedNew(chiildNode, "userpassword");
+                    string login = GetFirstAttr(chiildNode, (hs.LDUidFirst ? "uid,samaccountname,cn" : "samaccountname,cn,uid"));
+                    string mail = GetFirstAttr(chiildNode, "mail");
+                    string mobilePhone = GetFirstAttr(chiildNode, "telephonenumber,mobile");
+                    string userpassword = GetFirstAttr(chiildNode, "userpassword");
                     // Users with no department attribute, or whose department is not among the
                     // ones this administrator manages, fall back to the "_root" department. For a
                     // global administrator the lookup table holds only departments from
@@ -414,7 +414,7 @@ namespace EsWeb.Controllers
                     {
                         deptId = deptHashTable[dept_full_name];
                     }
-                    string accountDisabled = GetAttr_RenamedNew(chiildNode, "useraccountcontrol");
+                    string accountDisabled = GetFirstAttr(chiildNode, "useraccountcontrol");
                     // Only the listed useraccountcontrol values and an empty attribute are
                     // reported as "ok". Any other value, including one that combines these with
                     // further flags, is reported as "no". This is a display flag only: the entry

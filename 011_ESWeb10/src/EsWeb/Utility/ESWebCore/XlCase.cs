@@ -1236,7 +1236,7 @@ namespace EsWeb.Utility.ESWebCore
             get { return m_iRecNum; }
             set { m_iRecNum = value; }
         }
-        internal int Step_Renamed
+        internal int Step
         {
             get { return m_iStep; }
             set { m_iStep = value; }
