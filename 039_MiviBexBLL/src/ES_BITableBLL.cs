@@ -10,6 +10,9 @@ namespace MiviBex.BLL
     using MiviBex.Model;
     using MiviBex.Common;
 
+    /// <summary>
+    /// 报表数据表业务层
+    /// </summary>
     public partial class ES_BITableBLL
     {
         #region 图标
