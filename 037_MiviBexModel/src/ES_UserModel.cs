@@ -4,7 +4,7 @@ namespace MiviBex.Model
 {
     /// <summary>
     /// 用户 (ESUser): the columns ES_UserDAL reads; Roles (the core's ESUserRoles) is in
-    /// ES_UserModel.2.cs.
+    /// ES_UserModel.Roles.cs.
     /// </summary>
     public partial class ES_UserModel
     {
