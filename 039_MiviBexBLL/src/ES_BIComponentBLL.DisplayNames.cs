@@ -99,11 +99,11 @@ namespace MiviBex.BLL
                 return "(ES_SqlExecutor.GetDouble($@\"" + (fld.BITableField != null ? ES_BITableBLL.GetFldName(fld.BITableField) : LangHelper.GetString("NodeFx1"))
                     + GetFastCalModeName(fld) + "\", alldata,true) / analysediv)";
             }
-            else if (aOdawTri8H.ContainsKey(fld.SumMode))
+            else if (SumModeComputeDict.ContainsKey(fld.SumMode))
             {
                 // The generated expression divides the aggregate by analysediv, which the
                 // rendering template must define.
-                return "((double?)alldata.Compute(\"" + aOdawTri8H[fld.SumMode]
+                return "((double?)alldata.Compute(\"" + SumModeComputeDict[fld.SumMode]
                     + GetFastCalModeName(fld) + ")\",\"\") / analysediv)";
             }
             // Sum modes not in the lookup and not 8 fall through to this default expression.
