@@ -19,10 +19,10 @@ namespace MiviBex.BLL
             return (DBWrapper.Query<T>(Bind(sql, args.Length), ES_ApplicationBLL.GetDBName(), Params(args)) ?? new List<T>()).ToList();
         }
 
-        /// <summary>QueryBy, its rows handed back in an AesInt2i.</summary>
-        public static AesInt2i QueryBy_p<T>(string sql, params string[] args)
+        /// <summary>QueryBy, its rows handed back in a QueryResult.</summary>
+        public static QueryResult QueryBy_p<T>(string sql, params string[] args)
         {
-            return new AesInt2i { Int2 = QueryBy<T>(sql, args) };
+            return new QueryResult { Rows = QueryBy<T>(sql, args) };
         }
 
         public static DataSet ExecuteQuery(string sql)
@@ -63,9 +63,9 @@ namespace MiviBex.BLL
         }
     }
 
-    /// <summary>The rows that CDAL.QueryBy_p reads (Int2).</summary>
-    public class AesInt2i
+    /// <summary>The rows that CDAL.QueryBy_p reads.</summary>
+    public class QueryResult
     {
-        public IEnumerable Int2 { get; set; }
+        public IEnumerable Rows { get; set; }
     }
 }

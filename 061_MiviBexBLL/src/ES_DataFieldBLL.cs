@@ -31,7 +31,7 @@ namespace MiviBex.BLL
             List<ES_RtfStdModel> listRtfStdOfStd = DM_SignatureBLL.Instance().GetRtfStdOfStd(Std_Cd);
 
             //根据条件查出结果        
-            AesInt2i l = CDAL.QueryBy_p<ES_StdFldModel>(
+            QueryResult l = CDAL.QueryBy_p<ES_StdFldModel>(
                 CSql_SERIA.StdFld_get_sel_bystd, Std_Cd);
 
             //做一个标准化字典表, 注意，签名的标准化字典表不需要
@@ -59,7 +59,7 @@ namespace MiviBex.BLL
             }
 
             //做标准化
-            foreach (ES_StdFldModel stdFld in l.Int2)
+            foreach (ES_StdFldModel stdFld in l.Rows)
             {
                 //
                 // 先检查当前标准字段是不是签名标准字段
