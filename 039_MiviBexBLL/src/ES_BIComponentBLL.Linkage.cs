@@ -30,10 +30,10 @@ namespace MiviBex.BLL
 			List<ES_BIAnalyseUserLinkageDataModel> cacheLinkageData = GetCacheLinkageData(userId, cId);
 			if (cacheLinkageData != null)
 			{
-				ES_BIAnalyseUserLinkageDataModel eS_BIAnalyseUserLinkageDataModel = cacheLinkageData.FirstOrDefault((ES_BIAnalyseUserLinkageDataModel d) => d.SrcCId == srcCId);
-				if (eS_BIAnalyseUserLinkageDataModel != null)
+				ES_BIAnalyseUserLinkageDataModel srcLinkage = cacheLinkageData.FirstOrDefault((ES_BIAnalyseUserLinkageDataModel d) => d.SrcCId == srcCId);
+				if (srcLinkage != null)
 				{
-					cacheLinkageData.Remove(eS_BIAnalyseUserLinkageDataModel);
+					cacheLinkageData.Remove(srcLinkage);
 				}
 				SetCacheLinkageData(userId, cId, cacheLinkageData);
 			}
@@ -48,8 +48,8 @@ namespace MiviBex.BLL
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		public static void GetLinkageFilter(ES_BIComponentModel component, string linkageWhere = "")
 		{
-			ES_SesLogModel bySesId = ES_SesLogBLL.GetBySesId();
-			List<ES_BIAnalyseUserLinkageDataModel> cacheLinkageData = GetCacheLinkageData(bySesId.UserId, component.CId);
+			ES_SesLogModel session = ES_SesLogBLL.GetBySesId();
+			List<ES_BIAnalyseUserLinkageDataModel> cacheLinkageData = GetCacheLinkageData(session.UserId, component.CId);
 			ES_BIAnalyseUserLinkageDataModel lkWhere = ConvertHelper.ToJsonObj<ES_BIAnalyseUserLinkageDataModel>(linkageWhere ?? "");
 			if (cacheLinkageData == null)
 			{
@@ -57,14 +57,14 @@ namespace MiviBex.BLL
 			}
 			if (lkWhere != null)
 			{
-				ES_BIAnalyseUserLinkageDataModel eS_BIAnalyseUserLinkageDataModel = cacheLinkageData.FirstOrDefault((ES_BIAnalyseUserLinkageDataModel d) => d.SrcCId == lkWhere.SrcCId);
-				if (eS_BIAnalyseUserLinkageDataModel != null)
+				ES_BIAnalyseUserLinkageDataModel srcLinkage = cacheLinkageData.FirstOrDefault((ES_BIAnalyseUserLinkageDataModel d) => d.SrcCId == lkWhere.SrcCId);
+				if (srcLinkage != null)
 				{
-					cacheLinkageData.Remove(eS_BIAnalyseUserLinkageDataModel);
+					cacheLinkageData.Remove(srcLinkage);
 				}
 				cacheLinkageData.Add(lkWhere);
 			}
-			SetCacheLinkageData(bySesId.UserId, component.CId, cacheLinkageData);
+			SetCacheLinkageData(session.UserId, component.CId, cacheLinkageData);
 			if (cacheLinkageData != null && cacheLinkageData.Count > 0)
 			{
 				component.LinkageFilter = new List<ES_BIAnalyseFilterModel>();
@@ -92,11 +92,11 @@ namespace MiviBex.BLL
 							{
 								foreach (ES_BILinkAgeManualFldModel tfld in manual.FldList)
 								{
-									ES_BITableFieldModel eS_BITableFieldModel = srcComponent.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.TableFldId);
-									ES_BITableFieldModel eS_BITableFieldModel2 = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.DesTableFldId);
-									if (eS_BITableFieldModel != null && eS_BITableFieldModel2 != null && eS_BITableFieldModel.TableFldId == linkageParam.TFid)
+									ES_BITableFieldModel srcFld = srcComponent.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.TableFldId);
+									ES_BITableFieldModel desFld = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == tfld.DesTableFldId);
+									if (srcFld != null && desFld != null && srcFld.TableFldId == linkageParam.TFid)
 									{
-										fld = eS_BITableFieldModel2;
+										fld = desFld;
 										break;
 									}
 								}
@@ -107,36 +107,36 @@ namespace MiviBex.BLL
 							continue;
 						}
 						string text = "";
-						ES_BITableFieldModel eS_BITableFieldModel3 = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel d) => d.TableFldId == fld.TableFldId);
-						if (eS_BITableFieldModel3 != null)
+						ES_BITableFieldModel tableFld = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel d) => d.TableFldId == fld.TableFldId);
+						if (tableFld != null)
 						{
 							if (linkageParam.TFName.Contains("[" + LangHelper.GetString("年") + "]"))
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+								text = "(" + tableFld.DataField.FldName + " >= '";
 							}
 							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("季度]")))
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+								text = "(" + tableFld.DataField.FldName + " >= '";
 							}
 							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("年月") + "]"))
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '" + eS_BITableFieldModel3.DataField.FldName + "01" + "'";
+								text = "(" + tableFld.DataField.FldName + " >= '" + tableFld.DataField.FldName + "01" + "'";
 							}
 							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("年月日") + "]"))
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+								text = "(" + tableFld.DataField.FldName + " >= '";
 							}
 							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("时间[分:秒]") + "]"))
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+								text = "(" + tableFld.DataField.FldName + " >= '";
 							}
 							else if (linkageParam.TFName.Contains("[" + LangHelper.GetString("分:秒]") + "]"))
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " >= '";
+								text = "(" + tableFld.DataField.FldName + " >= '";
 							}
 							else
 							{
-								text = "(" + eS_BITableFieldModel3.DataField.FldName + " = '";
+								text = "(" + tableFld.DataField.FldName + " = '";
 							}
 						}
 						else if (!linkageParam.TFName.Contains("[" + LangHelper.GetString("年") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("季度]")) && !linkageParam.TFName.Contains("[" + LangHelper.GetString("年月") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("年月日") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("时间[分:秒]") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("分:秒]") + "]") && !linkageParam.TFName.Contains("[" + LangHelper.GetString("时间") + "]") && string.IsNullOrWhiteSpace(text) && fld.DataField != null)
