@@ -237,8 +237,7 @@ namespace MiviBex.DAL
                     return lm;
                 }, model, splitOn: "ManualId"));
                 // The list is built from the merged values, one entry per ManualId.
-                var list = Common.DBWrapper.AsList(lookUp.Values);
-                return list;
+                return Common.DBWrapper.AsList(lookUp.Values);
             }
             catch (Exception ex)
             {

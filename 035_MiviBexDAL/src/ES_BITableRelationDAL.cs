@@ -281,8 +281,7 @@ namespace MiviBex.DAL
 
                 // This returns one entry per distinct ReId. When nothing matches, it returns an
                 // empty list, not null.
-                var list = DBWrapper.AsList<ES_BITableRelationModel>(lookUp.Values);
-                return list;
+                return DBWrapper.AsList<ES_BITableRelationModel>(lookUp.Values);
             }
             catch (Exception ex)
             {

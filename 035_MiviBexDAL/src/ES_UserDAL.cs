@@ -74,8 +74,7 @@ namespace MiviBex.DAL
             string strSql = @"SELECT * FROM [ESUser] WITH(NOLOCK) WHERE ISNULL([State],0) <> 0 AND [IsDa] > 0 ";
             try
             {
-                List<ES_UserModel> rv = DBWrapper.GetList<ES_UserModel>(strSql, dbName, null);
-                return rv;
+                return DBWrapper.GetList<ES_UserModel>(strSql, dbName, null);
             }
             catch (Exception ex)
             {
@@ -95,8 +94,7 @@ namespace MiviBex.DAL
             string strSql = @"SELECT * FROM [ESUser] WITH(NOLOCK) WHERE ISNULL([State],0) <> 0 " + (deptId > 0 ? " AND [Deptid] = @DeptId " : "") + " AND [IsDa] > 0 ";
             try
             {
-                List<ES_UserModel> rv = DBWrapper.GetList<ES_UserModel>(strSql, dbName, new { DeptId = deptId });
-                return rv;
+                return DBWrapper.GetList<ES_UserModel>(strSql, dbName, new { DeptId = deptId });
             }
             catch (Exception ex)
             {
@@ -115,8 +113,7 @@ namespace MiviBex.DAL
             string strSql = @"SELECT * FROM [ESUser] U,ESUserRole R WHERE ISNULL(U.[State],0)<> 0 AND U.UserId=R.UserId AND RoleId=@RoleId";
             try
             {
-                List<ES_UserModel> rv = DBWrapper.GetList<ES_UserModel>(strSql, dbName, new { RoleId = roleId });
-                return rv;
+                return DBWrapper.GetList<ES_UserModel>(strSql, dbName, new { RoleId = roleId });
             }
             catch (Exception ex)
             {

@@ -73,8 +73,7 @@ namespace MiviBex.BLL
         /// <returns>ES_SesLog对象</returns>
         public static ES_SesLogModel GetByAuthToken(string authToken)
         {
-            var ret = ES_SesLogDAL.GetByAuthToken(authToken);
-            return ret;
+            return ES_SesLogDAL.GetByAuthToken(authToken);
         }
 
         /// <summary>

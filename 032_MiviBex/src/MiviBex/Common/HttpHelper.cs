@@ -68,8 +68,7 @@ namespace MiviBex.Common
                     encoding = "UTF-8"; //默认编码  
                 }
                 StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.GetEncoding(encoding));
-                string retString = reader.ReadToEnd();
-                return retString;
+                return reader.ReadToEnd();
             }
             catch (Exception ex)
             {
@@ -103,8 +102,7 @@ namespace MiviBex.Common
                     encoding = "UTF-8"; //默认编码  
                 }
                 StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.GetEncoding(encoding));
-                string retString = reader.ReadToEnd();
-                return retString;
+                return reader.ReadToEnd();
             }
             catch (Exception ex)
             {

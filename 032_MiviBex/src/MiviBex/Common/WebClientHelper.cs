@@ -61,9 +61,7 @@ namespace MiviBex.Common
             // Both the body and the reply are treated as UTF-8.
             byte[] data = Encoding.UTF8.GetBytes(dataString);
             byte[] respData = Post(url, data);
-            string respText = Encoding.UTF8.GetString(respData);
-
-            return respText;
+            return Encoding.UTF8.GetString(respData);
         }
     }
 }
