@@ -28,7 +28,7 @@ namespace MiviBex.BLL
             model.FormatSuffix = model.FormatSuffix ?? string.Empty;
 
             //旧数据兼容
-            if (model.SumMode == (int)ComponentSumMode.NoSum && model.Axis == 3)
+            if (model.SumMode == (int)ComponentSumMode.NoSum && model.Axis == (int)AnalyseAxisType.Value)
             {
                 // Old data on axis 3 with no aggregation is stored as a distinct count instead.
                 model.SumMode = (int)ComponentSumMode.CountD;

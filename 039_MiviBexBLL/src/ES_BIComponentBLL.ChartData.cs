@@ -26,8 +26,8 @@ namespace MiviBex.BLL
             {
                 result = new Dictionary<string, object>();
                 Dictionary<int, List<string>> dicAsixName = new Dictionary<int, List<string>>();
-                dicAsixName.Add(1, new List<string>());
-                dicAsixName.Add(2, new List<string>());
+                dicAsixName.Add((int)AnalyseAxisType.Row, new List<string>());
+                dicAsixName.Add((int)AnalyseAxisType.Column, new List<string>());
                 int rCount = component.AnalyseFldList.Count(push => push.Axis == ES_BIAnalyseFldBLL.AXIS_R);
                 //循环字段
                 for (int j = 0; j < component.AnalyseFldList.Count(); j++)
@@ -55,10 +55,10 @@ namespace MiviBex.BLL
 
                     string finalAlias = ES_BIAnalyseFldBLL.GetFldName(component.AnalyseFldList[j]);
 
-                    if (fld.Axis == 1 || fld.Axis == 2)
+                    if (fld.Axis == (int)AnalyseAxisType.Row || fld.Axis == (int)AnalyseAxisType.Column)
                     {
                         dicAsixName[fld.Axis].Add(cellText);//可以把横坐标或者 纬度上的 组合起来 使用
-                        string idjQStr = "#table_"+ component.CId +"-for-" + component.CId + "_"+  string.Join("_", dicAsixName[fld.Axis]) + "_" + (fld.Axis == 1 ? 0 : rCount)+"";
+                        string idjQStr = "#table_"+ component.CId +"-for-" + component.CId + "_"+  string.Join("_", dicAsixName[fld.Axis]) + "_" + (fld.Axis == (int)AnalyseAxisType.Row ? 0 : rCount)+"";
 
                         string titleWithId = finalAlias + "｜" + table.Rows[i][j] + " " + LangHelper.GetString("刷新数据");
 
@@ -70,14 +70,14 @@ namespace MiviBex.BLL
                     }
                     if (fld.DrillId > 0)
                     {
-                        string idjQStr = "#table_" + component.CId + "-for-" + component.CId + "_" + string.Join("_", dicAsixName[fld.Axis]) + "_" + (fld.Axis == 1 ? 0 : rCount) +
+                        string idjQStr = "#table_" + component.CId + "-for-" + component.CId + "_" + string.Join("_", dicAsixName[fld.Axis]) + "_" + (fld.Axis == (int)AnalyseAxisType.Row ? 0 : rCount) +
                             "-for-" + fld.DrillId + "_1-" + analyseDrillId + "";
                         string titleWithId = finalAlias + "｜" + table.Rows[i][j] + " " + LangHelper.GetString("向下钻取");
 
                         tdName += "<a href='javascript:void(0);' onfocus='this.blur();' onclick='drill(\"" + WebUtility.HtmlEncode(EncodeJsString(idjQStr)) + "\" ,-1000)' title='" + WebUtility.HtmlEncode(titleWithId) + "' class='" + drillClassName + "'></a>";
                     }
 
-                    if (fld.Axis == 3)
+                    if (fld.Axis == (int)AnalyseAxisType.Value)
                     {
                         result.Add(table.Columns[j].ColumnName, tdName);
                     }

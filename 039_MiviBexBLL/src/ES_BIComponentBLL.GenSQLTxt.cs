@@ -126,7 +126,7 @@ namespace MiviBex.BLL
             int HasSumMode = ES_BITableBLL.CondHasSumMode(condition.ToUpper(), 0);
             if (component.ChartType == 3)//速度表
             {
-                foreach (var fld in component.AnalyseFldList.Where(r1 => r1.Axis != 3).OrderBy(item => item.Axis))
+                foreach (var fld in component.AnalyseFldList.Where(r1 => r1.Axis != (int)AnalyseAxisType.Value).OrderBy(item => item.Axis))
                 {
                     var fldName = ES_BIAnalyseFldBLL.GetFldName(fld);
                     string orderField = "dt." + ES_BITableBLL.GetFldName(fld.BITableField) + "";
@@ -180,20 +180,20 @@ namespace MiviBex.BLL
                     {
                         if (fld.OrderType == 1 || fld.OrderType == 2)
                         {
-                            if (fld.Axis != 3)
+                            if (fld.Axis != (int)AnalyseAxisType.Value)
                             {
                                 orderbys = orderbys + orderField + (fld.OrderType == 1 ? " desc," : " asc,");
                             }
                         }
                         
-                        if (fld.Axis != 3)
+                        if (fld.Axis != (int)AnalyseAxisType.Value)
                         {
                             partitionbys.Add(orderField.Replace("dt.", "").Trim());
                             orderField = orderField + " " + groupName + "";
                         }
                     }
 
-                    if (fld.Axis != 3 && fld.BITableField != null)
+                    if (fld.Axis != (int)AnalyseAxisType.Value && fld.BITableField != null)
                     {
                         if (fields.Contains(orderField))
                         {
@@ -221,7 +221,7 @@ namespace MiviBex.BLL
                     }
 
 
-                    if (fld.Axis == 3 && fld.SumMode >= 0)
+                    if (fld.Axis == (int)AnalyseAxisType.Value && fld.SumMode >= 0)
                     {
                         if (fld.BITableField != null||fld.SumMode == 8)
                         {
@@ -453,7 +453,7 @@ namespace MiviBex.BLL
                 {
                     string fldName = ES_BIAnalyseFldBLL.GetFldName(fld);
                     string groupName = fld.DateGroupType > 0 && fld.BITableField != null && fld.BITableField.DataField.BaseType == 3 ? GetDateGroupTypeName(fld) : fldName;
-                    if (fld.Axis != 3 && fld.BITableField != null)
+                    if (fld.Axis != (int)AnalyseAxisType.Value && fld.BITableField != null)
                     {
                         if (!groupName.Trim().StartsWith("'"))
                         {
@@ -465,7 +465,7 @@ namespace MiviBex.BLL
                             orderbys = orderbys + groupName + (fld.OrderType == 1 ? " desc," : " asc,");
                         }
                     }
-                    if (fld.Axis == 3 && fld.SumMode >= 0)
+                    if (fld.Axis == (int)AnalyseAxisType.Value && fld.SumMode >= 0)
                     {
                         if (fld.BITableField != null || fld.SumMode == 8)
                         {

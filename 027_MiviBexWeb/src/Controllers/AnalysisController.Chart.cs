@@ -27,7 +27,7 @@ namespace MiviBex.Web.Controllers
                 ViewBag.GeoList = BLL.ES_BIGeoBLL.GetList().Where(o => o.GeoType == 1 || o.GeoType == 2).OrderBy(o => o.GeoName).ToList();
                 // The geographic field is the first analysed field on axis 1. Without one, the
                 // view gets no series and no map name.
-                var geoFld = component.AnalyseFldList.FirstOrDefault(o => o.Axis == 1);
+                var geoFld = component.AnalyseFldList.FirstOrDefault(o => o.Axis == (int)AnalyseAxisType.Row);
                 if (geoFld != null)
                 {
                     var matchList = BLL.ES_BITableGeoMatchBLL.GetList(new Model.ES_BITableGeoMatchModel() { TableFldId = geoFld.BITableField.TableFldId });

@@ -53,7 +53,7 @@ namespace MiviBex.Web.Controllers
                 // Province-level geos under 100000 are listed, ordered by name.
                 ViewBag.GeoList = ES_BIGeoBLL.GetList(new ES_BIGeoModel(){ ParentGeoId = 100000 }).OrderBy(o => o.GeoName).ToList();
                 // The first field on axis 1 supplies the region values that are matched to geos.
-                var XAxis = com.AnalyseFldList.FirstOrDefault(o => o.Axis == 1);
+                var XAxis = com.AnalyseFldList.FirstOrDefault(o => o.Axis == (int)AnalyseAxisType.Row);
                 if (XAxis != null)
                 {
                     var matchList = ES_BITableGeoMatchBLL.GetList(new ES_BITableGeoMatchModel() { TableFldId = XAxis.BITableField.TableFldId });
