@@ -71,8 +71,8 @@ namespace MiviBex.BLL
 				List<LinkageFilterModel> list = new List<LinkageFilterModel>();
 				foreach (ES_BIAnalyseUserLinkageDataModel item in cacheLinkageData)
 				{
-					List<string> list2 = new List<string>();
-					List<string> list3 = new List<string>();
+					List<string> specWhere = new List<string>();
+					List<string> condWhere = new List<string>();
 					ES_BILinkageModel linkeageR = ES_BILinkageBLL.Get(new ES_BILinkageModel
 					{
 						CId = item.SrcCId,
@@ -149,40 +149,40 @@ namespace MiviBex.BLL
 						}
 						if (srcComponent.ChartType == 8)
 						{
-							string text2 = "";
+							string multiWhere = "";
 							foreach (string item2 in from v in linkageParam.TFValue.Split(',')
 								where !string.IsNullOrWhiteSpace(v)
 								select v)
 							{
 								string sqlItem = item2.Replace("'", "''");
-								text2 = ((!string.IsNullOrWhiteSpace(text2)) ? (text2 + " or " + text + " = '" + sqlItem + "'") : ("(" + text + " = '" + sqlItem + "'"));
+								multiWhere = ((!string.IsNullOrWhiteSpace(multiWhere)) ? (multiWhere + " or " + text + " = '" + sqlItem + "'") : ("(" + text + " = '" + sqlItem + "'"));
 							}
-							if (!list2.Contains("(" + text2 + ")"))
+							if (!specWhere.Contains("(" + multiWhere + ")"))
 							{
-								list2.Add("(" + text2 + ")");
+								specWhere.Add("(" + multiWhere + ")");
 							}
-							if (!list3.Contains(linkageParam.TFName + ":" + LangHelper.GetString("指定筛选为") + ":" + linkageParam.TFValue + "[" + LangHelper.GetString("多选") + "]"))
+							if (!condWhere.Contains(linkageParam.TFName + ":" + LangHelper.GetString("指定筛选为") + ":" + linkageParam.TFValue + "[" + LangHelper.GetString("多选") + "]"))
 							{
-								list3.Add(linkageParam.TFName + ":" + LangHelper.GetString("指定筛选为") + ":" + linkageParam.TFValue + "[" + LangHelper.GetString("多选") + "]");
+								condWhere.Add(linkageParam.TFName + ":" + LangHelper.GetString("指定筛选为") + ":" + linkageParam.TFValue + "[" + LangHelper.GetString("多选") + "]");
 							}
 							continue;
 						}
 						string sqlValue = (linkageParam.TFValue ?? "").Replace("'", "''");
-						if (!list2.Contains(text + " = '" + sqlValue + "'"))
+						if (!specWhere.Contains(text + " = '" + sqlValue + "'"))
 						{
-							list2.Add(text + " = '" + sqlValue + "'");
+							specWhere.Add(text + " = '" + sqlValue + "'");
 						}
-						if (!list3.Contains(linkageParam.TFName + ":" + linkageParam.TFValue))
+						if (!condWhere.Contains(linkageParam.TFName + ":" + linkageParam.TFValue))
 						{
-							list3.Add(linkageParam.TFName + ":" + linkageParam.TFValue);
+							condWhere.Add(linkageParam.TFName + ":" + linkageParam.TFValue);
 						}
 					}
 					list.Add(new LinkageFilterModel
 					{
 						SrcCId = srcComponent.CId,
 						SrcCTitle = srcComponent.Title,
-						SpecWhere = list2,
-						CondWhere = list3
+						SpecWhere = specWhere,
+						CondWhere = condWhere
 					});
 				}
 				foreach (LinkageFilterModel item3 in list.Where((LinkageFilterModel d) => d.CondWhere.Count > 0))
