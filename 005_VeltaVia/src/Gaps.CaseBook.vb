@@ -63,7 +63,7 @@ Friend Module CaseBookGaps
     Friend Const mErrTag As String = "CveltaVia"
     Friend Const msErrEvent As String = "CveltaVia "
 
-    ' The print XML (XlCaseBook.25): a sheet's header nodes and their types, the watermark node ESWaterMarking writes,
+    ' The print XML (XlCaseBook.CasePrint): a sheet's header nodes and their types, the watermark node ESWaterMarking writes,
     ' the range and data nodes, the report's root, the template read that was cancelled (cTmpRepo.GetCss's "a").
     Friend Const gc_sTabIdName As String = "tab/sheet"
     Friend Const ConstNodeNameHeader As String = "PageHeader"
@@ -80,7 +80,7 @@ Friend Module CaseBookGaps
     Friend Const gc_dataEnd As String = "</d>"
     Friend Const ConstLoadTemplateAborted As String = "a"
 
-    ' The print layout (XlCaseBook.26's ExpandTable0): attributes and XPath pieces.
+    ' The print layout (XlCaseBook.ExpandTable's ExpandTable0): attributes and XPath pieces.
     Friend Const gc18Spaces As String = "                  "
     Friend Const PROP_LAYOUTTYPE As String = "layoutType"
     Friend Const gcTABID As String = "tabId"
@@ -138,7 +138,7 @@ Friend Module CaseBookGaps
     Friend Const a_V As String = "v"
 End Module
 
-''' <summary>The paper's display format (XlCaseBook.26's message of a paper whose size differs).</summary>
+''' <summary>The paper's display format (XlCaseBook.ExpandTable's message of a paper whose size differs).</summary>
 Friend NotInheritable Class ConstInf
     Friend Const gcDISPLAYFORMAT1 As String = "0.00"
 End Class

@@ -303,7 +303,7 @@ Friend Module CaseBookConst
     Friend Const es_SymbolO As String = ";"
     Friend Const es_SymbolS As String = ":"
     ''' <summary>The case book's tables and fields by key: a table "ESTAB_" and its id (XlTable.TabId), a field "fld" and
-    ''' its id (XlCaseBook.2 and .13 look them up so).</summary>
+    ''' its id (XlCaseBook.InsertRowAndMerge and .Protection look them up so).</summary>
     Friend Const t_RUL As String = "ESTAB_"
     Friend Const f_RUL As String = "fld"
     Friend Const gcCstPreTabField As String = f_RUL

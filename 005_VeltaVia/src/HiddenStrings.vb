@@ -54,7 +54,7 @@ Namespace Global.ChTW.My.appResources
 End Namespace
 
 ''' <summary>
-''' The case book's hidden texts: XlCaseBook.19's ESSQL… and XlCaseBook.22's K…/S… names stand for SQL, parameter names
+''' The case book's hidden texts: XlCaseBook.PicturesAndLinks' ESSQL… and XlCaseBook.FillFld's K…/S… names stand for SQL, parameter names
 ''' and file-path marks whose table is not in the repository. Reading one as a string fails, naming it.
 ''' </summary>
 Friend Module CaseBookHiddenText

@@ -53,16 +53,16 @@ Enum esPropName
     ePaperUnit = ePaperSizeUnit
     ePrintRowHeight = eRefreshHeight
     ePrintZoom = eZoom
-    ' The case book's names for a paper's orientation and size (XlCaseBook.26).
+    ' The case book's names for a paper's orientation and size (XlCaseBook.ExpandTable).
     PropName_Orientation = eOrientation
     PropName_PaperWidth = ePaperWidth
     PropName_PaperHeight = ePaperHeight
-    ' The facade's page set-up (CveltaVia.10): the paper by its number, and the title rows and print quality, which
+    ' The facade's page set-up (CveltaVia.Print): the paper by its number, and the title rows and print quality, which
     ' no dialog writes yet (read as empty).
     ePrptPaperSize = ePaperNo
     ePrintTitleRows = 29
     PrintQuality = 30
-    ' The case book's print (XlCaseBook.25): a sheet's tables that print no new record
+    ' The case book's print (XlCaseBook.CasePrint): a sheet's tables that print no new record
     eNotNewRcTab = 31
 End Enum
 ''' <summary>The separator of the four margins ("10|20|10|20", as ESBasePrint reads them).</summary>
