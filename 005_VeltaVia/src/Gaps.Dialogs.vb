@@ -130,7 +130,7 @@ Friend Module TablesDesignerKeys
     Friend Const TB_LOADTABLE As String = "TB_LOADTABLE"
     Friend Const TB_RECREATERSTER As String = "TB_RECREATERSTER"
     Friend Const TB_SAVE_STRC As String = "TB_SAVE_STRC"
-    ''' <summary>The tree's node keys (frmDgn_Tables.9's NodeKey and SplitNodeKey_ take each as one character): the head
+    ''' <summary>The tree's node keys (frmDgn_Tables.NodesAndDelete's NodeKey and SplitNodeKey_ take each as one character): the head
     ''' before the node type and the mark before the real key, as TvNodeKey.NodeKey writes them ("x3_A").</summary>
     Friend Const TVKEY_TP_HEAD As String = "x"
     Friend Const TVKEY_TP_REAL As String = "_"
@@ -144,11 +144,11 @@ Friend Module TablesDesignerKeys
     Friend Const cCEFile As CESEnum_BaseType = CESEnum_BaseType.esBaseTypeLink
     ''' <summary>Joins an object's two ids in the reference query ("id:baseId", as the core's ESDataRef.getRefInfo_ splits them).</summary>
     Friend Const ES_TAB As String = ":"
-    ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.4 finds it (tb.Items("save")).</summary>
+    ''' <summary>The save button's name in the toolbar, as frmDgn_Tables.Toolbar finds it (tb.Items("save")).</summary>
     Friend Const tb_btn_Save As String = "save"
 End Module
 
-''' <summary>The table designer's toolbar specs (frmDgn_Tables.9): items joined by "~", each "key,caption|icon,tooltip"
+''' <summary>The table designer's toolbar specs (frmDgn_Tables.NodesAndDelete): items joined by "~", each "key,caption|icon,tooltip"
 ''' (m_arrToolbar, as its builder writes them), so an item's key ends at the first comma; names joined for a prompt.</summary>
 Friend NotInheritable Class ESKey
     Public Const SPLIT_KEY_STRING As String = "~"
@@ -175,7 +175,7 @@ Friend Module PopConst
     Friend Const RUN_SELECTTREE_STARTSTR As String = RUN_SELECTTREE_SPLITERSTR
     Friend Const RUN_SELECTTREE_ENDSTR As String = RUN_SELECTTREE_SPLITERSTR
     ''' <summary>The list's lazily loaded tree (frmRun_PopList): its root's key, and the text of the stand-in child that
-    ''' frmRun_PopList.2 adds under a node whose children are not loaded yet ("True").</summary>
+    ''' frmRun_PopList.Tree adds under a node whose children are not loaded yet ("True").</summary>
     Friend Const c_sListRoot As String = RUN_SELECTTREE_ROOT
     Friend Const c_sWaiting As String = "True"
     ''' <summary>Ends the key of that stand-in child (its parent's key and this mark, so no real node has it).</summary>
@@ -418,7 +418,7 @@ Friend Module ListFillMarks
 End Module
 
 Namespace Global.ESBasic
-    ''' <summary>The separators the template properties' unit picker splits its record by (frmDgn_TmpProp.5:
+    ''' <summary>The separators the template properties' unit picker splits its record by (frmDgn_TmpProp.Load:
     ''' "id~name;id~name…", as its comment gives it).</summary>
     Friend NotInheritable Class Constants
         ''' <summary>The case book's mark before a drop-down list that holds date-like numbers.</summary>

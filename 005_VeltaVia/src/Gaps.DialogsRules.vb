@@ -69,7 +69,7 @@ Friend Module DialogsRulesConst
     Friend Const StateSplitChar As String = "|"
     Friend Const StatesBosHided As String = ";"
     ''' <summary>frmRun_PopList: the first column of a list with several choices, and the mark before each value of a
-    ''' picked row's key (frmRun_PopList.4 builds the key so).</summary>
+    ''' picked row's key (frmRun_PopList.ExpandCollapse builds the key so).</summary>
     Friend Const c_sGrdSelectNodeName As String = "Multi"
     Friend Const c_sItemDelimiter As String = " and displayedName "
     ''' <summary>frmDgn_ViewFld: quotes a view field's real name.</summary>

@@ -1,6 +1,6 @@
 ''' <summary>frmDgn_FldStds's member that its files call and none holds.</summary>
 Partial Friend Class frmDgn_FldStds
-    ''' <summary>Shows or hides the "distinct from itself" option (the combo table style hides it, frmDgn_FldStds.2).</summary>
+    ''' <summary>Shows or hides the "distinct from itself" option (the combo table style hides it, frmDgn_FldStds.ShowControl).</summary>
     Private Sub ShowChkDistinctFromSelf(ByVal show As Boolean)
         chkDistinctFromSelf.Visible = show
     End Sub

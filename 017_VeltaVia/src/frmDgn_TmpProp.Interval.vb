@@ -42,7 +42,7 @@ Partial Public Class frmDgn_TmpProp
         ExpDesc
         AuthType                '32
         ' The print rights (the departments a right may print for, and their names) and the automatic rights that
-        ' frmDgn_TmpProp.5's handlers keep; hidden columns after the 32 of SetAciToGrd_.
+        ' frmDgn_TmpProp.Load's handlers keep; hidden columns after the 32 of SetAciToGrd_.
         PrtAuth
         PrtAuthShow
         IfAutoAuth

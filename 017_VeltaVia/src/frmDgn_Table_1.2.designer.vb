@@ -1,4 +1,0 @@
-Partial Class frmDgn_Table_1
-    Inherits BaseDialogForm
-
-End Class
