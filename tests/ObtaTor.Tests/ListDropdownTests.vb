@@ -20,7 +20,7 @@ Public Class ListDropdownTests
 
     Public Sub New(db As EsDatabase)
         Me.db = db
-        VeltaVia.ObtaTor.AppState.srp = db.App
+        VeltaVia.ObtaTor.AppState.ConnState = db.App
         If db.Dba().ExecQuery("select 1 from ES_DataTable where DtId = 7601").rowCount = 0 Then
             EsDatabase.Exec(db.Dba(), "insert into ES_DataTable (DtId, DtName) values (7601, 'ES_Dept')")
             EsDatabase.Exec(db.Dba(), "insert into ES_Dept (DeptNo, DeptName, DeptId, SuperId) values ('D1', 'Sales', 7601, 0), ('D2', 'Service', 7602, 0), ('D3', 'Stores', 7603, 0)")

@@ -39,7 +39,7 @@ Public Class ViewDialogTests
     ''' expression "table.field" and its name; OK keeps both on the view.</summary>
     <Fact>
     Public Sub BatchPickedFieldsBecomeViewFields()
-        ' The picker reads the fields on the signed-in connection (ObtaTor's AppState.srp).
+        ' The picker reads the fields on the signed-in connection (ObtaTor's AppState.ConnState).
         DocumentDialogTests.SignIn(db)
         Dim dtId As Integer = 780000 + New Random().Next(99999) * 3
         Dim table As String = db.Unique("es_tests_vw")

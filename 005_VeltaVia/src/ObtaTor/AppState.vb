@@ -3,7 +3,7 @@ Namespace ObtaTor
     ''' The session the dialogs work in, as the add-in hands it over (the facade's Init): its connection, gModule's.
     ''' </summary>
     Public Module AppState
-        Public Property srp As CESTypeConnState
+        Public Property ConnState As CESTypeConnState
             Get
                 Return g_newConnState
             End Get

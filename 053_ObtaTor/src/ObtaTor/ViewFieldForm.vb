@@ -324,7 +324,7 @@ L1:
             End If
             '如果用户选择的字段列表中不包含旧表达式中的字段，则删除这部分表达式
             Dim expWr As New cExpressionWrapper
-            expWr.Conn(AppState.srp)
+            expWr.Conn(AppState.ConnState)
             expWr.setDts(Me.mView.BaseTables)
             str = ""
             Dim hasInvalidExp As Boolean = False

@@ -33,7 +33,7 @@ Public Class frmDgn_SelectViewFld
             SettingXmlHelper.LoadFormSettingsXml(Me, "", 0)
             loadTv()
             getColumns()
-            expWrapper.Conn(AppState.srp)
+            expWrapper.Conn(AppState.ConnState)
             If Not String.IsNullOrEmpty(sourceTables) Then
                 expWrapper.setDts(sourceTables)
             End If

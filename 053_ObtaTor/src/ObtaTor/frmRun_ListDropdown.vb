@@ -224,7 +224,7 @@ Public Class frmRun_ListDropdown
         ' Any error is reported and the rest of Load is skipped, but the form still shows.
         On Error GoTo Trap
 
-        mListRepo.Connect(AppState.srp, "", "")
+        mListRepo.Connect(AppState.ConnState, "", "")
         ' The list is looked up by name only when the caller passed none.
         If mList Is Nothing Then
             mList = mListRepo.GetOne(mStdName)
@@ -431,9 +431,9 @@ L1:
             If Not String.IsNullOrEmpty(strCaseId) Then
 
                 Dim oCasePic As New ESCasePic
-                oCasePic.Connect(AppState.srp, "", "")
+                oCasePic.Connect(AppState.ConnState, "", "")
 
-                Dim dicPaths = oCasePic.GetThumbAndOriToLocal(strCaseId, AppState.srp.loginInfo.workDir & "\" & AppState.srp.loginInfo.sesId, Me.mList.MouseEnterShowPic)
+                Dim dicPaths = oCasePic.GetThumbAndOriToLocal(strCaseId, AppState.ConnState.loginInfo.workDir & "\" & AppState.ConnState.loginInfo.sesId, Me.mList.MouseEnterShowPic)
 
                 If dicPaths IsNot Nothing AndAlso dicPaths.Count > 0 Then
                     For Each strId In dicPaths.Keys()
@@ -892,7 +892,7 @@ L1:
         Dim con As ESDBTableRepo = New ESDBTableRepo()
 
         With con
-            .Connect(AppState.srp, "", "")
+            .Connect(AppState.ConnState, "", "")
         End With
 
         Dim mapByRtIds = con.GetOne(mList.Ds.DtId, False, True, False).MapByRtIds
@@ -907,7 +907,7 @@ L1:
 
         'From DS相关的表定义
         rtRptRpo = New ESRtTableRepo
-        rtRptRpo.Connect(AppState.srp, "", "")
+        rtRptRpo.Connect(AppState.ConnState, "", "")
         Dim tables As ESRtTables = rtRptRpo.GetAll(filter, True, False, False, False)
         If tables.Count = 0 Then
 
