@@ -3,33 +3,33 @@ Option Explicit On
 Option Strict On
 
 Partial Friend Class XlCaseBook : Inherits XlBook
-    Partial Friend Class u
+    Partial Friend Class RuleNameMatch
 
-        Public Function bi(ByVal r As cRuleQry) As Boolean
+        Public Function Matches(ByVal r As cRuleQry) As Boolean
             ' Option Compare Text at the top of the file makes this match case-insensitive, so
             ' rule names differing only in letter case count as equal.
-            Return r.RuleName = bh
+            Return r.RuleName = RuleName
         End Function
     End Class
 
-    Friend Class z
-        Public bj As Integer
-        Public bk As Integer
-        Public bl As CESEnum_TabStyle
-        Public bn As XlTable
-        Public bo As XlCaseBook
+    Friend Class DeleteRcTriggerCall
+        Public DelRngR1 As Integer
+        Public DelRngR2 As Integer
+        Public RcFlag As CESEnum_TabStyle
+        Public Table As XlTable
+        Public Book As XlCaseBook
 
-        Public Sub bp(ByVal a0 As Object)
-            ' The argument a0 is ignored. The delegate's Invoke runs bq synchronously on the
-            ' calling thread, so bj, bk, bl, bn and bo must all be set before bp is called.
-            Dim d As New Action(AddressOf bq)
+        Public Sub Callback(ByVal a0 As Object)
+            ' The argument a0 is ignored. The delegate's Invoke runs Run synchronously on the
+            ' calling thread, so DelRngR1, DelRngR2, RcFlag, Table and Book must all be set before Callback is called.
+            Dim d As New Action(AddressOf Run)
             d.Invoke()
         End Sub
 
-        Public Sub bq()
-            ' The fields are passed in the order table, tab style, bj, bk, which must match the
+        Public Sub Run()
+            ' The fields are passed in the order table, tab style, DelRngR1, DelRngR2, which must match the
             ' parameter order of ProcTriggerObjsOnDeleteRC.
-            bo.ProcTriggerObjsOnDeleteRC(bn, bl, bj, bk)
+            Book.ProcTriggerObjsOnDeleteRC(Table, RcFlag, DelRngR1, DelRngR2)
         End Sub
     End Class
 

@@ -464,7 +464,7 @@ Partial Friend Class XlCaseBook
     ''' 副本相关变量
     ''' </summary>
     ''' <remarks></remarks>
-    Partial Friend Class u
-        Public bh As String
+    Partial Friend Class RuleNameMatch
+        Public RuleName As String
     End Class
 End Class
