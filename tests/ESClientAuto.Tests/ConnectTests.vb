@@ -4,8 +4,8 @@ Imports ESClientAuto
 Imports Xunit
 
 ''' <summary>
-''' No spreadsheet host answers here (the Excel stand-in and the add-in come with issue 10), so
-''' DealWi takes the path where the host can't be started.
+''' No spreadsheet host answers in this test, so DealWi takes the path where the host can't be
+''' started.
 ''' </summary>
 Public Class ConnectTests
     <Fact>
