@@ -85,14 +85,14 @@ public class MessageLog {
     }
 
     //向本地记录文件中写入消息记录
-    public void InsertMessage(string strFromUser, string fromDispName, string toUser, string toUserDispName, string date, string time, string content) {
+    public void InsertMessage(string strCurrentUser, string fromDispName, string strFromUser, string strToUser, string date, string time, string content) {
         // Values are bound as parameters in column order, indexes 0 to 6.
         string _strsql = " insert into 消息记录(当前用户,昵称,发送,接收,日期,时间,内容)values(?,?,?,?,?,?,?) ";
         cESParams _param = new cESParams();
-        _param.SetText(0, "", strFromUser);
+        _param.SetText(0, "", strCurrentUser);
         _param.SetText(1, "", fromDispName);
-        _param.SetText(2, "", toUser);
-        _param.SetText(3, "", toUserDispName);
+        _param.SetText(2, "", strFromUser);
+        _param.SetText(3, "", strToUser);
         _param.SetText(4, "", date);
         _param.SetText(5, "", time);
         _param.SetText(6, "", content);
