@@ -230,7 +230,7 @@ Partial Public Class BaseBook
 
     End Sub
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.10.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.AutoChange.vb holds the built copy
     Public Sub GetAutoPostbackCells()
 
         ' The dictionary is cleared first, so repeated calls do not keep cells from an earlier

@@ -257,7 +257,7 @@ Partial Public Class BaseBook
     End Sub
 
     ''检查非空值
-#If DUPLICATE_COPY Then ' 011's BaseBook.14.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.ValidNotNull.vb holds the built copy
     Public Function ValidNotNull_(ByRef bIsValid As Boolean, ByRef SheetNo As Integer, ByRef errSpec As ArrayList) As Boolean
         Dim t As xlTable, sNotNullPrompt As String
         sNotNullPrompt = ""

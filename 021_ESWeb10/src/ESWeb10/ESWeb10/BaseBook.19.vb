@@ -89,7 +89,7 @@ Namespace ESWeb10.ESWeb10
         ''' </summary>
         ''' <param name="rootPath"></param>
         ''' <remarks></remarks>
-#If DUPLICATE_COPY Then ' 011's BaseBook.16.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.RepCase.vb holds the built copy
         Public Sub DeleteRcFile(ByVal rootPath As String)
             If (Directory.Exists(rootPath)) Then
                 ' Deletes recursively and does nothing if the folder is missing. IO errors reach

@@ -41,7 +41,7 @@ Partial Public Class BaseBook
     Private geUSGJl3Wj As ESSignRcInfos
 #End If
 
-#If DUPLICATE_COPY Then ' another version's ProcCellInTab_setAtt_ (011's BaseBook.4.vb holds the built copy)
+#If DUPLICATE_COPY Then ' another version's ProcCellInTab_setAtt_ (011's BaseBook.CellsAndSigns.vb holds the built copy)
     ''' <summary>
     ''' Copies one cell's edit settings from the layout element f into the property table at
     ''' moArrV(c)(d)(e). Changes go straight into that Hashtable, so the next reads of this cell see
@@ -150,7 +150,7 @@ Partial Public Class BaseBook
 #End If
 
     '根据单元格属性，确定一个单元格的值还有是否可以修改值
-#If DUPLICATE_COPY Then ' another version's ProcOneCell_ (011's BaseBook.4.vb holds the built copy)
+#If DUPLICATE_COPY Then ' another version's ProcOneCell_ (011's BaseBook.CellsAndSigns.vb holds the built copy)
     Private Sub RAcldhpTdQ(ByRef c As Hashtable, ByVal d As String, ByVal e As xlField,
                          ByVal f As Boolean, ByVal h As Integer, ByVal k As Integer,
                          ByVal l As Integer, Optional ByVal o As Boolean = False, Optional ByVal r As Boolean = False,
@@ -319,7 +319,7 @@ Partial Public Class BaseBook
 
     '--#################################第二大类：填单写入Excel 部分  #################################
 
-#If DUPLICATE_COPY Then ' another version's validSign (011's BaseBook.4.vb holds the built copy)
+#If DUPLICATE_COPY Then ' another version's validSign (011's BaseBook.CellsAndSigns.vb holds the built copy)
     Private Function UJ1lCPYtyG(ByVal c As xlField) As Boolean
         ' Returns True when the stored protected content equals the current values of the bound
         ' fields. Sign records are loaded once per book and then reused.
@@ -352,7 +352,7 @@ Partial Public Class BaseBook
     End Function
 #End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.CellsAndSigns.vb holds the built copy
     ''' <summary>
     ''' Only queues a sign record, keyed "k" plus the field id, with changed set. The record is
     ''' written to the database by SaveSign.
@@ -375,7 +375,7 @@ Partial Public Class BaseBook
     End Function
 #End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.CellsAndSigns.vb holds the built copy
     ''' <summary>
     ''' The first table holding the field wins. If no table holds it, rttId is left unchanged.
     ''' </summary>
@@ -394,7 +394,7 @@ Partial Public Class BaseBook
     End Sub
 #End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.CellsAndSigns.vb holds the built copy
     Public Function SaveSign() As Boolean
         ' With no sign records, nothing is saved and the result is True.
         If geUSGJl3Wj Is Nothing = False AndAlso geUSGJl3Wj.Count > 0 Then
