@@ -143,7 +143,7 @@ public enum CESEnum_BaseType : int {
     esBaseTypeLink = 7,
     esBaseTypeNText = 8,
     esBaseTypeFpTmp = 11,
-    // BaseBook.15's spellings.
+    // 021's BaseBook.SaveTables' spellings.
     xlcConst = esBaseTypeNum,
     xlcDate = esBaseTypeDate,
     xlcRef = esBaseTypePic,
@@ -1323,11 +1323,11 @@ public enum CESEnum_TabStyle : int {
     Table_Style_Row = byRow,
     Table_Style_Col = byCol,
     Table_Style_Dic = cross,
-    // BaseBook.15's spellings.
+    // 021's BaseBook.SaveTables' spellings.
     RowTab = byRow,
     ColTab = byCol,
     CellTab = simple,
-    // BaseBook.17's spelling.
+    // 021's BaseBook.ClearAndBind's spelling.
     stROW = byRow,
     // VeltaVia's case book: tables extending by rows or by columns
     rows = byRow, cols = byCol,
@@ -1351,7 +1351,7 @@ public enum CESEnum_TimeFmt : int {
     onlyDate = pureDate,
     onlyTime = pureTime,
     tfDefault = DateOrTime,
-    // BaseBook.15's spelling.
+    // 021's BaseBook.SaveTables' spelling.
     Format_0 = DateOrTime,
     Format_2 = pureTime,
     Date = pureDate, Time = pureTime, Default = DateOrTime, // ObmeNix's spellings

@@ -49,7 +49,7 @@ Namespace StringTable
     End Class
 End Namespace
 
-' BaseBook.12's hidden strings: DynamicCast.<member>(DynamicCast.pVt7PmX8gyqhQMBlsy2), one member a string.
+' 021's BaseBook.AutoPostback's hidden strings: DynamicCast.<member>(DynamicCast.pVt7PmX8gyqhQMBlsy2), one member a string.
 Friend NotInheritable Class DynamicCast
     Friend Shared ReadOnly pVt7PmX8gyqhQMBlsy2 As Object = Nothing
     Private Shared Function Hidden(ByVal member As String) As String

@@ -210,7 +210,7 @@ namespace ESBasic.RuleConfigExp
         esFillOpSetFormula,
         esFillOpMatchWith,
         esFillOpEditOption,
-        // BaseBook.17's spelling: no fill operation given, the first.
+        // 021's BaseBook.ClearAndBind's spelling: no fill operation given, the first.
         None = esFillOpSetVal,
         ClearFields = esFillOpSetVal,
         DeleteValue = esFillOpSetVal,
