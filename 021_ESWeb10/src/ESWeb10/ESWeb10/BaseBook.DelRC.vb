@@ -21,7 +21,7 @@ Partial Public Class BaseBook
 #End If
     Private moXLTables As xlTables
 
-#If DUPLICATE_COPY Then ' GardaLia's BaseBook.vb holds the built copy (the fuller)
+#If DUPLICATE_COPY Then ' 011's BaseBook.DelRC.vb holds the built copy (the fuller)
     ''' <summary>
     ''' 删除范围及其数据
     ''' </summary>
