@@ -143,7 +143,7 @@ Namespace ESWeb10.ESWeb10
             fldList = ""
             While en.MoveNext()
                 With en.Current
-                    pubfunc.f_appItemToList(CStr(.key & ":" & .value), fldList, ";", True)
+                    pubfunc.f_appItemToList(.key & ":" & .value, fldList, ";", True)
                 End With
             End While
             ' Stored values are shown, then formulas run, and only then are rules applied, so
@@ -263,7 +263,7 @@ Namespace ESWeb10.ESWeb10
             fldList = ""
             While en.MoveNext()
                 With en.Current
-                    pubfunc.f_appItemToList(CStr(.key & ":" & .value), fldList, ";", True)
+                    pubfunc.f_appItemToList(.key & ":" & .value, fldList, ";", True)
                 End With
             End While
             showDataOnFlds(fldList, False, True, False, False, True)

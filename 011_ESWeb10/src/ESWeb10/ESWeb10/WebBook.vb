@@ -691,7 +691,7 @@ Partial Public Class WebBook
 
     '-- 文本值写入SQL字符串前将单引号转义
     Private Shared Function SqlText_(ByVal v As Object) As String
-        Return Replace(CStr(v & ""), "'", "''")
+        Return Replace(v & "", "'", "''")
     End Function
 
     ''' <summary>

@@ -110,7 +110,7 @@ Partial Public Class BaseBook
         tabList = ""
         While oEnum.MoveNext()
             oEntry = oEnum.Current
-            PubWeb.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
+            PubWeb.f_appItemToList(oEntry.Key & "" & oEntry.Value, tabList, "", True)
             oEntry = Nothing
         End While
 

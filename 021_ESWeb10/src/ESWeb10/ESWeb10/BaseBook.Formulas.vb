@@ -456,11 +456,11 @@ Namespace ESWeb10.ESWeb10
                 Do While Not oRs.eof
                     ' The key is built from column 0, then column 4 only for multi-style tables,
                     ' then column 1. Rows that share a key are merged.
-                    sKey = CStr("" & oRs.fields(0) & IIf(oRs.fields(3) = CESEnum_TabStyle.esTStyMulti, "" & oRs.fields(4), "") & "" & "" & oRs.fields(1))
+                    sKey = "" & oRs.fields(0) & IIf(oRs.fields(3) = CESEnum_TabStyle.esTStyMulti, "" & oRs.fields(4), "") & "" & "" & oRs.fields(1)
                     If dRules.ContainsKey(sKey) Then
                         ' For a repeated key, column 2 is appended to the rule text already
                         ' stored.
-                        sValue = CStr(dRules(sKey) & "" & oRs.fields(2))
+                        sValue = dRules(sKey) & "" & oRs.fields(2)
                         dRules(sKey) = sValue
                     Else
                         dRules.Add(sKey, CStr(oRs.fields(2)))

@@ -1548,7 +1548,7 @@ lblEnd:
                 End If
                 thisCell.format = h.getValFormat(CStr(mbField.RtfId))
                 If cellHash.ContainsKey(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68786)) Then
-                    thisCell.lnk = CStr(CInt(xl_table.Style) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68798) & cellHash.Item(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68804)) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68816) & r1 & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68822) & c1)
+                    thisCell.lnk = CInt(xl_table.Style) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68798) & cellHash.Item(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68804)) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68816) & r1 & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68822) & c1
                 End If
                 ' sn and mia are read only for statuses 1 to 4; status 6 carries only mia, and
                 ' status 7 only sn.
@@ -1718,7 +1718,7 @@ lblEnd:
             cellHash = CType(CType(CType(arrv.Item(xl_table.SheetId - 1), ArrayList).Item(thisField.r), ArrayList).Item(thisField.c), Hashtable)
 
             If cellHash.ContainsKey(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69010)) Then
-                thisField.openLinkParam = CStr(CInt(xl_table.Style) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69022) & cellHash.Item(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69028)) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69040) & thisField.r & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69046) & thisField.c)
+                thisField.openLinkParam = CInt(xl_table.Style) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69022) & cellHash.Item(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69028)) & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69040) & thisField.r & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69046) & thisField.c
             End If
             If cellHash.ContainsKey(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69052)) Then
                 thisField.dvt = CInt(cellHash.Item(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(69062)))

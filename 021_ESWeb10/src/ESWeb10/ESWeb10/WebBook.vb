@@ -1519,7 +1519,7 @@ Partial Public Class WebBook
 
         Dim treeInfo As Hashtable = clientHash("treeinfo")
 
-        If treeInfo.ContainsKey(CStr(myField.tree & "_" & myField.fieldId)) Then
+        If treeInfo.ContainsKey(myField.tree & "_" & myField.fieldId) Then
             Exit Sub
         End If
 
@@ -1565,7 +1565,7 @@ Partial Public Class WebBook
         Dim arylst As New ArrayList(2)
         arylst.Add(myField.fieldId)
         arylst.Add(ttpra)
-        treeInfo.Add(CStr(myField.tree & "_" & myField.fieldId), arylst)
+        treeInfo.Add(myField.tree & "_" & myField.fieldId, arylst)
         clientHash.Item("treeinfo") = treeInfo
     End Sub
 
