@@ -47,7 +47,7 @@ Partial Public Class BaseBook
     ''' moArrV(c)(d)(e). Changes go straight into that Hashtable, so the next reads of this cell see
     ''' them.
     ''' </summary>
-    Private Sub V6sl3QNdfU(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As Xml.XmlElement, Optional ByVal h As String = "00")
+    Private Sub ProcCellInTab_setAtt_(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As Xml.XmlElement, Optional ByVal h As String = "00")
         '某一个单元格属性设置
         Dim cellProps As Hashtable   '某一个单元格的set属性
         Dim fldId As String
@@ -151,7 +151,7 @@ Partial Public Class BaseBook
 
     '根据单元格属性，确定一个单元格的值还有是否可以修改值
 #If DUPLICATE_COPY Then ' another version's ProcOneCell_ (011's BaseBook.CellsAndSigns.vb holds the built copy)
-    Private Sub RAcldhpTdQ(ByRef c As Hashtable, ByVal d As String, ByVal e As xlField,
+    Private Sub ProcOneCell_(ByRef c As Hashtable, ByVal d As String, ByVal e As xlField,
                          ByVal f As Boolean, ByVal h As Integer, ByVal k As Integer,
                          ByVal l As Integer, Optional ByVal o As Boolean = False, Optional ByVal r As Boolean = False,
                          Optional ByVal s As String = "", Optional ByVal u As Integer = 0, Optional ByVal v As Boolean = False,
@@ -170,7 +170,7 @@ Partial Public Class BaseBook
             ' A non-empty signature value whose protected content no longer matches is replaced by
             ' a resource message. This happens only when the book is editable.
             If d <> "" AndAlso thisBook.IsReadOnly = False _
-            AndAlso e.IsSignature AndAlso UJ1lCPYtyG(e) = False Then
+            AndAlso e.IsSignature AndAlso validSign(e) = False Then
                 '签名不一致的，需要改变内容
                 d = Global.ESWeb10.Resources.res.S01097
             End If
@@ -320,7 +320,7 @@ Partial Public Class BaseBook
     '--#################################第二大类：填单写入Excel 部分  #################################
 
 #If DUPLICATE_COPY Then ' another version's validSign (011's BaseBook.CellsAndSigns.vb holds the built copy)
-    Private Function UJ1lCPYtyG(ByVal c As xlField) As Boolean
+    Private Function validSign(ByVal c As xlField) As Boolean
         ' Returns True when the stored protected content equals the current values of the bound
         ' fields. Sign records are loaded once per book and then reused.
         If geUSGJl3Wj Is Nothing Then
@@ -413,7 +413,7 @@ Partial Public Class BaseBook
                     bindRtfIds = rtFld.FldStdList(0).FldSign.BindRtfIds
                     esm.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
                     ' The protected content is captured from the current field values at save
-                    ' time. UJ1lCPYtyG later compares against it.
+                    ' time. validSign later compares against it.
                     signInfo.ProtectContent = esm.GetSignFldsValues(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, bindRtfIds)
 
                     signInfo.BindRtfIds = bindRtfIds

@@ -296,8 +296,8 @@ Partial Public Class BaseBook
                 oFld = oTab(i)
                 If oFld.isMerge Then
                     oRng = NmelrBObnY(oFld, oTab.Style, CInt(nRecEnd), CInt(nPosCur), 0, 1)
-                    B4KS42YHSR(oRng, oTab.Style)
-                    l1eSdqXZo8(oRng, oTab.Style, False, Nothing)
+                    ClearTracedValues(oRng, oTab.Style)
+                    ClearValuesMergedIntoEmpty(oRng, oTab.Style, False, Nothing)
                 End If
             Next
         Next
@@ -406,7 +406,7 @@ Partial Public Class BaseBook
             oFld = Tables.GetFld(sFld)
             If oFld IsNot Nothing AndAlso oFld.isMerge Then
                 If bMerge Then
-                    B4KS42YHSR(oFld.rng, CType(oFld.Parent, xlTable).Style)
+                    ClearTracedValues(oFld.rng, CType(oFld.Parent, xlTable).Style)
                 Else
                     XCGlbIT6eK(oFld)
                 End If

@@ -172,7 +172,7 @@ Partial Public Class BaseBook
                     value = rs.fields(i, "")
                     ' Only the top-left cell of the field's range receives the value.
                     hashCell = CType(sheetRows(fld.rng.r1)(fld.rng.c1), Hashtable)
-                    RAcldhpTdQ(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
+                    ProcOneCell_(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
                 End If
             Next
         End Using

@@ -386,7 +386,7 @@ Partial Public Class BaseBook
                         If fld.isMerge = True Then
                             mergeRng = fld.rng
                             'PROJ: PARITY20131208-02
-                            Me.B4KS42YHSR(mergeRng, tabStyle)
+                            Me.ClearTracedValues(mergeRng, tabStyle)
                             isMerged = True
                         End If
                     End If
@@ -468,7 +468,7 @@ Partial Public Class BaseBook
                         ' Cells holding TmpVal or formula keep their value and are not overwritten
                         ' from the database.
                         If Not cell.ContainsKey("TmpVal") AndAlso Not cell.ContainsKey("formula") Then
-                            Me.RAcldhpTdQ(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
+                            Me.ProcOneCell_(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
                         End If
                     Next
                 Else
@@ -481,7 +481,7 @@ Partial Public Class BaseBook
                         cell = rowCells.Item(colIdx)
                         'insert each field, each corresponding cell from .rs.
                         If Not cell.ContainsKey("TmpVal") AndAlso Not cell.ContainsKey("formula") Then
-                            Me.RAcldhpTdQ(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
+                            Me.ProcOneCell_(cell, cellValue, fld, callOnOpenCase, sheetIdx, rowIdx, colIdx, isFldNm, False, "", 0, False, False, False, False, True, isExpand)
                         End If
                     Next
                 End If
@@ -507,7 +507,7 @@ Partial Public Class BaseBook
                                 dependRng = Me.NmelrBObnY(dependFld, oTab.Style, recCount, startRow, 0, 1)
                             End If
                             mergeRng = fld.rng
-                            Me.l1eSdqXZo8(mergeRng, tabStyle, hasDepend, dependRng)
+                            Me.ClearValuesMergedIntoEmpty(mergeRng, tabStyle, hasDepend, dependRng)
 
                         End If
 
@@ -518,9 +518,9 @@ Partial Public Class BaseBook
                             ' recoloured against this field's range.
                             If srcFld.mergeDependFld = fld.fldId Then
                                 '隱藏欄
-                                Me.B4KS42YHSR(srcFld.rng, tabStyle)
+                                Me.ClearTracedValues(srcFld.rng, tabStyle)
                                 '變色顯示
-                                Me.l1eSdqXZo8(srcFld.rng, tabStyle, True, fld.rng)
+                                Me.ClearValuesMergedIntoEmpty(srcFld.rng, tabStyle, True, fld.rng)
                             End If
                         Next
                     End If

@@ -21,7 +21,7 @@ Partial Public Class BaseBook
 #End If
 
     '清除上溯数据
-    Private Sub B4KS42YHSR(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle)
+    Private Sub ClearTracedValues(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle)
         ' Login types 3, 4 and 5 leave the stored sheet values untouched.
         If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then Exit Sub
         Dim bL, bl1, bS, bs1 As Long
@@ -45,7 +45,7 @@ Partial Public Class BaseBook
                     ' A cell with iGroup starts a group that covers iGroup rows. For example, n =
                     ' 4 and iGroup = 3 give l = 6, so the scan goes on at row 7.
                     l = n + ht("iGroup") - 1
-                    mJPS3xdLIt(ht, style, nSheet, n, bL, castw)
+                    SpreadGroupProps(ht, style, nSheet, n, bL, castw)
                     n = l + 1
                 Else
                     n += 1
@@ -67,7 +67,7 @@ Partial Public Class BaseBook
                 '2013-01-31 纵向调相回到横向调的情况
                 If ht.ContainsKey("iGroup") Then
                     l = n + ht("iGroup") - 1
-                    mJPS3xdLIt(ht, style, nSheet, bS, n, castw)
+                    SpreadGroupProps(ht, style, nSheet, bS, n, castw)
                     n = l + 1
                 Else
                     n += 1
@@ -84,7 +84,7 @@ Partial Public Class BaseBook
     ''' Spreads a group's properties across its template block, with the group's first cell (iRow,
     ''' iCol) as the anchor. Rows and columns swap roles between tab_Column and tab_Row.
     ''' </summary>
-    Private Sub mJPS3xdLIt(ByRef Prop As HashTable, ByVal Style As CESEnum_TabStyle,
+    Private Sub SpreadGroupProps(ByRef Prop As HashTable, ByVal Style As CESEnum_TabStyle,
                    ByVal sheetidx As Integer, ByVal iRow As Integer, ByVal iCol As Integer, ByRef oSheet As ArrayList)
         Dim t1 As ArrayList
         Dim c, templeteColcount As Integer
@@ -137,7 +137,7 @@ Partial Public Class BaseBook
     End Sub
 
     ''在LoadAllSheetData ，palceCheckValues，MergeChange后面调用，目的是抹除向其他空单元格合并的值。
-    Friend Sub l1eSdqXZo8(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle, Optional ByVal bCheckNext As Boolean = False, Optional ByVal rngNext As xlRng = Nothing)
+    Friend Sub ClearValuesMergedIntoEmpty(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle, Optional ByVal bCheckNext As Boolean = False, Optional ByVal rngNext As xlRng = Nothing)
         If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then Exit Sub
         Dim tIsTwo As Boolean = False
         Dim bl, bs, bcc, brr As Long
@@ -280,7 +280,7 @@ Partial Public Class BaseBook
                     With t.fld(nColIdx)
                         If .notNull Then
                             If t.Style <> CESEnum_TabStyle.tab_List Then
-                                If Not SQFS7mWHwa(t, t.fld(nColIdx), sNotNullPrompt, errSpec) Then
+                                If Not ValidNotNull_Field_(t, t.fld(nColIdx), sNotNullPrompt, errSpec) Then
                                     ' A field failure sets SheetNo only when nothing has failed
                                     ' before.
                                     If bIsValid = True Then
@@ -289,7 +289,7 @@ Partial Public Class BaseBook
                                     End If
                                 End If
                             ElseIf t.Style = CESEnum_TabStyle.tab_List Or Len(.notNullPrompt) > 0 Then
-                                If Not TWtSCnsaDq(t, t.fld(nColIdx), sNotNullPrompt, errSpec) Then
+                                If Not ValidNotNull_List_(t, t.fld(nColIdx), sNotNullPrompt, errSpec) Then
                                     If bIsValid = True Then
                                         SheetNo = nSheet
                                         bIsValid = False
@@ -317,7 +317,7 @@ ErrHandler:
 
     '当全表所有行通过下拉条件生成，
     '应该验证下是否全部行都没有值，这样才不被视为非空
-    Private Function TWtSCnsaDq(ByRef t As xlTable, ByRef f As xlField, ByRef sNotNullPrompt As String, ByRef errSpec As ArrayList) As Boolean
+    Private Function ValidNotNull_List_(ByRef t As xlTable, ByRef f As xlField, ByRef sNotNullPrompt As String, ByRef errSpec As ArrayList) As Boolean
         Dim rs As CLDBCommon.IESRecordset
         Dim oParams As New CLDBCommon.cESParams, s As String, t1 As Hashtable
         s = "Select count(0) From (Select  0 From [" & _
@@ -352,7 +352,7 @@ ErrHandler:
     End Function
 
     '检查本字段是否非空，.NotNull=True
-    Private Function SQFS7mWHwa(ByRef t As xlTable, ByRef f As xlField, ByRef sNotNullPrompt As String, ByRef errSpec As ArrayList) As Boolean
+    Private Function ValidNotNull_Field_(ByRef t As xlTable, ByRef f As xlField, ByRef sNotNullPrompt As String, ByRef errSpec As ArrayList) As Boolean
         Dim rs As CLDBCommon.IESRecordset = Nothing
         Dim oParams As New CLDBCommon.cESParams, s As String, t1 As Hashtable
         Dim nSheet As Integer, nStartRow As Integer, nStartCol As Integer, nrow As Integer, nCol As Integer
