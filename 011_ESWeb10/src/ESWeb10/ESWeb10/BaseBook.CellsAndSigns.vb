@@ -461,8 +461,8 @@ nextC1:
 
                 appendProp(oCell, "txt", humanvalue)
                 If isLocked Then
-                    ' Locked cells are not pushed to the browser unless loginType is 3, 4 or 5.
-                    If Not (Me.thisConn.loginType = 3 Or Me.thisConn.loginType = 4 Or Me.thisConn.loginType = 5) Then
+                    ' Locked cells are not pushed to the browser unless the login is from WeChat, iOS or Android.
+                    If Not (Me.thisConn.loginType = CESEnum_LoginType.logWx Or Me.thisConn.loginType = CESEnum_LoginType.logIOS Or Me.thisConn.loginType = CESEnum_LoginType.logAndroid) Then
                         Exit Sub
                     End If
                 ElseIf basetype = 6 Then

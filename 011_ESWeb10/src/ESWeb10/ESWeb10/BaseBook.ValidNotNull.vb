@@ -10,8 +10,8 @@ Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
     Friend Sub xl_setMerge(ByRef xlRng As xlRng, flag As CESEnum_TabStyle, Optional hasMergeDepend As Boolean = False, Optional xlRngMerge As xlRng = Nothing)
-        ' Login types 3, 4 and 5 never merge.
-        If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then
+        ' WeChat, iOS and Android logins never merge.
+        If thisConn.loginType = CESEnum_LoginType.logWx Or thisConn.loginType = CESEnum_LoginType.logIOS Or thisConn.loginType = CESEnum_LoginType.logAndroid Then
             Return
         End If
         Dim sVal As String = String.Empty

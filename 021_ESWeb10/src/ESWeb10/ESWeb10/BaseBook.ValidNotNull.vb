@@ -22,8 +22,8 @@ Partial Public Class BaseBook
 
     '清除上溯数据
     Private Sub ClearTracedValues(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle)
-        ' Login types 3, 4 and 5 leave the stored sheet values untouched.
-        If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then Exit Sub
+        ' WeChat, iOS and Android logins leave the stored sheet values untouched.
+        If thisConn.loginType = CESEnum_LoginType.logWx Or thisConn.loginType = CESEnum_LoginType.logIOS Or thisConn.loginType = CESEnum_LoginType.logAndroid Then Exit Sub
         Dim bL, bl1, bS, bs1 As Long
         Dim nSheet As Integer = rng.sheetIdx - 1
         Dim castw As ArrayList = moArrV(nSheet)
@@ -138,7 +138,7 @@ Partial Public Class BaseBook
 
     ''在LoadAllSheetData ，palceCheckValues，MergeChange后面调用，目的是抹除向其他空单元格合并的值。
     Friend Sub ClearValuesMergedIntoEmpty(ByRef rng As xlRng, ByVal style As CESEnum_TabStyle, Optional ByVal bCheckNext As Boolean = False, Optional ByVal rngNext As xlRng = Nothing)
-        If thisConn.loginType = 3 Or thisConn.loginType = 4 Or thisConn.loginType = 5 Then Exit Sub
+        If thisConn.loginType = CESEnum_LoginType.logWx Or thisConn.loginType = CESEnum_LoginType.logIOS Or thisConn.loginType = CESEnum_LoginType.logAndroid Then Exit Sub
         Dim tIsTwo As Boolean = False
         Dim bl, bs, bcc, brr As Long
         Dim sLastPhoto As String = String.Empty
