@@ -110,7 +110,7 @@ Partial Public Class BaseBook
         tabList = ""
         While oEnum.MoveNext()
             oEntry = oEnum.Current
-            PubWeb.f_appItemToList(CStr(oEntry.Key & "" & oEntry.Value), tabList, "", True)
+            PubWeb.f_appItemToList(oEntry.Key & "" & oEntry.Value, tabList, "", True)
             oEntry = Nothing
         End While
 
@@ -172,7 +172,7 @@ Partial Public Class BaseBook
                     value = rs.fields(i, "")
                     ' Only the top-left cell of the field's range receives the value.
                     hashCell = CType(sheetRows(fld.rng.r1)(fld.rng.c1), Hashtable)
-                    RAcldhpTdQ(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
+                    ProcOneCell_(hashCell, CStr(value), fld, bRefresh, sheetIdx, fld.rng.r1, fld.rng.c1, bLocked, False, "", 0, False, False, False, bFillStyle, bFillFormula, bProtect)
                 End If
             Next
         End Using

@@ -41,13 +41,13 @@ Partial Public Class BaseBook
     Private geUSGJl3Wj As ESSignRcInfos
 #End If
 
-#If DUPLICATE_COPY Then ' another version's ProcCellInTab_setAtt_ (011's BaseBook.4.vb holds the built copy)
+#If DUPLICATE_COPY Then ' another version's ProcCellInTab_setAtt_ (011's BaseBook.CellsAndSigns.vb holds the built copy)
     ''' <summary>
     ''' Copies one cell's edit settings from the layout element f into the property table at
     ''' moArrV(c)(d)(e). Changes go straight into that Hashtable, so the next reads of this cell see
     ''' them.
     ''' </summary>
-    Private Sub V6sl3QNdfU(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As Xml.XmlElement, Optional ByVal h As String = "00")
+    Private Sub ProcCellInTab_setAtt_(ByVal c As Integer, ByVal d As Integer, ByVal e As Integer, ByRef f As Xml.XmlElement, Optional ByVal h As String = "00")
         '某一个单元格属性设置
         Dim cellProps As Hashtable   '某一个单元格的set属性
         Dim fldId As String
@@ -150,8 +150,8 @@ Partial Public Class BaseBook
 #End If
 
     '根据单元格属性，确定一个单元格的值还有是否可以修改值
-#If DUPLICATE_COPY Then ' another version's ProcOneCell_ (011's BaseBook.4.vb holds the built copy)
-    Private Sub RAcldhpTdQ(ByRef c As Hashtable, ByVal d As String, ByVal e As xlField,
+#If DUPLICATE_COPY Then ' another version's ProcOneCell_ (011's BaseBook.CellsAndSigns.vb holds the built copy)
+    Private Sub ProcOneCell_(ByRef c As Hashtable, ByVal d As String, ByVal e As xlField,
                          ByVal f As Boolean, ByVal h As Integer, ByVal k As Integer,
                          ByVal l As Integer, Optional ByVal o As Boolean = False, Optional ByVal r As Boolean = False,
                          Optional ByVal s As String = "", Optional ByVal u As Integer = 0, Optional ByVal v As Boolean = False,
@@ -170,7 +170,7 @@ Partial Public Class BaseBook
             ' A non-empty signature value whose protected content no longer matches is replaced by
             ' a resource message. This happens only when the book is editable.
             If d <> "" AndAlso thisBook.IsReadOnly = False _
-            AndAlso e.IsSignature AndAlso UJ1lCPYtyG(e) = False Then
+            AndAlso e.IsSignature AndAlso validSign(e) = False Then
                 '签名不一致的，需要改变内容
                 d = Global.ESWeb10.Resources.res.S01097
             End If
@@ -319,8 +319,8 @@ Partial Public Class BaseBook
 
     '--#################################第二大类：填单写入Excel 部分  #################################
 
-#If DUPLICATE_COPY Then ' another version's validSign (011's BaseBook.4.vb holds the built copy)
-    Private Function UJ1lCPYtyG(ByVal c As xlField) As Boolean
+#If DUPLICATE_COPY Then ' another version's validSign (011's BaseBook.CellsAndSigns.vb holds the built copy)
+    Private Function validSign(ByVal c As xlField) As Boolean
         ' Returns True when the stored protected content equals the current values of the bound
         ' fields. Sign records are loaded once per book and then reused.
         If geUSGJl3Wj Is Nothing Then
@@ -352,7 +352,7 @@ Partial Public Class BaseBook
     End Function
 #End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.CellsAndSigns.vb holds the built copy
     ''' <summary>
     ''' Only queues a sign record, keyed "k" plus the field id, with changed set. The record is
     ''' written to the database by SaveSign.
@@ -375,7 +375,7 @@ Partial Public Class BaseBook
     End Function
 #End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.CellsAndSigns.vb holds the built copy
     ''' <summary>
     ''' The first table holding the field wins. If no table holds it, rttId is left unchanged.
     ''' </summary>
@@ -394,7 +394,7 @@ Partial Public Class BaseBook
     End Sub
 #End If
 
-#If DUPLICATE_COPY Then ' 011's BaseBook.4.vb holds the built copy
+#If DUPLICATE_COPY Then ' 011's BaseBook.CellsAndSigns.vb holds the built copy
     Public Function SaveSign() As Boolean
         ' With no sign records, nothing is saved and the result is True.
         If geUSGJl3Wj Is Nothing = False AndAlso geUSGJl3Wj.Count > 0 Then
@@ -413,7 +413,7 @@ Partial Public Class BaseBook
                     bindRtfIds = rtFld.FldStdList(0).FldSign.BindRtfIds
                     esm.Connect(UdiSM0F8q5.m_stateForEsCore3, "", UdiSM0F8q5.localDBKey)
                     ' The protected content is captured from the current field values at save
-                    ' time. UJ1lCPYtyG later compares against it.
+                    ' time. validSign later compares against it.
                     signInfo.ProtectContent = esm.GetSignFldsValues(sgWSKCfx6A.kk, sgWSKCfx6A.RtId, bindRtfIds)
 
                     signInfo.BindRtfIds = bindRtfIds
