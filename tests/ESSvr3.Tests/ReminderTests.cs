@@ -11,7 +11,7 @@ using Xunit;
 
 namespace ESSvr3_Tests
 {
-    /// <summary>The scheduler's reminders and re-save (issue 17), behind the licence as the other TaskRunner tests.</summary>
+    /// <summary>The scheduler's reminders and re-save, behind the licence as the other TaskRunner tests.</summary>
     public partial class SchedulerTests
     {
         /// <summary>A due query reminder queues, in ESSystem, a message for each user granted the query.</summary>
@@ -105,7 +105,7 @@ namespace ESSvr3_Tests
             Assert.Contains("Nuts", rs.get_fieldsText("ImBody"));
         }
 
-        /// <summary>Issue 4: a re-save task gets past the rights check (ES_v_TmpAclUser_rf) of its user (1) to cESM's case opening, which keeps
+        /// <summary>A re-save task gets past the rights check (ES_v_TmpAclUser_rf) of its user (1) to cESM's case opening, which keeps
         /// its working tables under names the code hides; that error is what the task records.</summary>
         [Fact]
         public void BehindTheLicenceTheResaveRecordsTheCaseOpeningError()

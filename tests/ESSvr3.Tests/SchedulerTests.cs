@@ -181,7 +181,7 @@ namespace ESSvr3_Tests
             Assert.Equal(1, m_db.Dba("ESSystem").ExecQuery("select State from ES_TaskSche where SchNo = " + schNo).get_fieldsInt("State"));
         }
 
-        /// <summary>Issue 4: cESM's case creation keeps the lock and hidden fields in local tables whose names the code hides.</summary>
+        /// <summary>The case creation of cESM keeps the lock and hidden fields in local tables whose names the code hides.</summary>
         [Fact]
         public void BehindTheLicenceTheAutoFillRecordsTheCaseCreationError()
         {
