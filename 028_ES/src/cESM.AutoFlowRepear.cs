@@ -111,7 +111,7 @@ public partial class cESM : BaseDBOperator
 
         if (!ifTmpSave && !SyncQueueImport)
         {
-            if (!abr(dataKey, rtId, step, rcId, wiId, ref saveResult.fldsHasAutoId, ref saveResult.BigTableHasAutoId, "", userId))
+            if (!FillAutoIds(dataKey, rtId, step, rcId, wiId, ref saveResult.fldsHasAutoId, ref saveResult.BigTableHasAutoId, "", userId))
             {
                 return false;
             }
@@ -570,7 +570,7 @@ public partial class cESM : BaseDBOperator
                 }
                 if (tmpExists)
                 {
-                    adz(tab, dataKey, rcId, wiId, addFlds, mainTab.TableName);
+                    InsertIntoPhysicalTable(tab, dataKey, rcId, wiId, addFlds, mainTab.TableName);
                 }
                 else
                 {
@@ -589,7 +589,7 @@ public partial class cESM : BaseDBOperator
             wiTab.Delete();
             if (tmpExists)
             {
-                adz(tab, dataKey, rcId, wiId, wiFlds, wiTab.TableName);
+                InsertIntoPhysicalTable(tab, dataKey, rcId, wiId, wiFlds, wiTab.TableName);
             }
             else
             {
@@ -605,7 +605,7 @@ public partial class cESM : BaseDBOperator
     /// <summary>
     /// 往物理表插数据，通过物理表来操作会有问题，因为表结构从外部连接文件传入，与物理表结构不同
     /// </summary>
-    private void adz(ESRtTable tab, string dataKey, string rcId, string wiId, string fldNames, string tableName)
+    private void InsertIntoPhysicalTable(ESRtTable tab, string dataKey, string rcId, string wiId, string fldNames, string tableName)
     {
         string tmpTable = "S" + m_oConnState.loginInfo.sesId + "_T" + tab.Id;
         string selList = "";

@@ -7,7 +7,7 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 取节点tId上设为隐藏的字段id串；hiddenByDefaultFlds为true时，返回rtId中去掉此前已完成节点非隐藏字段后的字段id串
         /// </summary>
-    private String abj(int tId, bool    hiddenByDefaultFlds = false, string firstWiIdToReactivate = "", string rtId = "")
+    private String GetHiddenFldIds(int tId, bool    hiddenByDefaultFlds = false, string firstWiIdToReactivate = "", string rtId = "")
         {
             //查询
             BOTable rfs = yn.dhr("", true);
@@ -75,7 +75,7 @@ public partial class cESM : BaseDBOperator {
             List<cy> items = stdList;
             if (items == null)
             {
-                items = abm(rtId, rtfIds, false);
+                items = GetFldStds(rtId, rtfIds, false);
             }
             if (items.Count == 0) { return; }
             Dictionary<int, object> sysVal = new Dictionary<int, object>();
@@ -149,7 +149,7 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 干：根据rtId、rtfIds取字段的标准信息
         /// </summary>
-        private List<cy> abm(string rtId, string rtfIds, bool extended = false)
+        private List<cy> GetFldStds(string rtId, string rtfIds, bool extended = false)
         {
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(localDba);
@@ -234,7 +234,7 @@ public partial class cESM : BaseDBOperator {
                         if (idbt[0] == stdId)
                         {
                             tempBaseType = idbt[1];
-                            abo(kk, stdId, bt.GetFldValue<int>("BuiltInId", i, false), bt.GetFldValue<int>("DsType", i, false), bt.GetFldValue<string>("Expr", i, false), tempBaseType);
+                            AddDictValues(kk, stdId, bt.GetFldValue<int>("BuiltInId", i, false), bt.GetFldValue<int>("DsType", i, false), bt.GetFldValue<string>("Expr", i, false), tempBaseType);
                             break;
                         }
                     }
@@ -249,7 +249,7 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 干：按照builtInId、dsType取字典值，SpecialBaseType=31、32时按空格拆分取值，全部添加至case_dd_v
         /// </summary>
-        private void abo(string kk, int stdid, int builtInId, int dsType, string expr, int specialBaseType)
+        private void AddDictValues(string kk, int stdid, int builtInId, int dsType, string expr, int specialBaseType)
         {
             IESRecordset rs = null;
             try
@@ -528,14 +528,14 @@ public partial class cESM : BaseDBOperator {
                 tabs.bBatchUpd = userTmpAcl.batchUpd;
                 if (tId != 0)
                 {
-                    hiddenFlds = abj(tId, false, "", "");
+                    hiddenFlds = GetHiddenFldIds(tId, false, "", "");
                     if (!string.IsNullOrEmpty(hiddenFlds))
                     {
                         Pubfunc.f_appItemToList(hiddenFlds, ref roleIds, ",", false);
                     }
                 }
                 tabs.cry = roleIds;
-                string hiddenFldsByUserDefault = abq(userOption, tabs);
+                string hiddenFldsByUserDefault = GetUserOptionHiddenFlds(userOption, tabs);
                 foreach (ESRtTable rt in tabs)
                 {
                     rt.AuthData = authData;//应该是权限数据
@@ -588,7 +588,7 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 干：解析界面配置信息(userOption)中各表的hidden、fldsord，返回合并后的隐藏字段，并设置各表在工作台上的字段顺序
         /// </summary>
-        private string abq(CESType_UserOption userOption, ESRtTables tabs)
+        private string GetUserOptionHiddenFlds(CESType_UserOption userOption, ESRtTables tabs)
         {
             if (userOption == null || string.IsNullOrEmpty(userOption.DataOption)) return "";
             System.Xml.XmlDocument xmlDoc = new System.Xml.XmlDocument();
@@ -669,13 +669,13 @@ public partial class cESM : BaseDBOperator {
         public bool CreAutoIdBeforeSave(string kk, string rtId, int tId, string rcId, string wiId, ref string fldsWithNewId, string fldsByBindChg = "", int userId = 0)
         {
             string autoIds = "";
-            return abr(kk, rtId, tId, rcId, wiId, ref fldsWithNewId, ref autoIds, fldsByBindChg, userId);
+            return FillAutoIds(kk, rtId, tId, rcId, wiId, ref fldsWithNewId, ref autoIds, fldsByBindChg, userId);
         }
 
         /// <summary>
         /// 干:根据当前值是否为空及autoTypeRule，进行取值后填入
         /// </summary>
-        private bool abr(string kk, string rtId, int tId, string rcId, string wiId, ref string fldsWithNewId, ref string autoIds, string fldsByBindChg = "", int userId = 0)
+        private bool FillAutoIds(string kk, string rtId, int tId, string rcId, string wiId, ref string fldsWithNewId, ref string autoIds, string fldsByBindChg = "", int userId = 0)
         {
             try
             {

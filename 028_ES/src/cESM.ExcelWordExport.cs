@@ -35,7 +35,7 @@ using CLDBCommon;
 
             String destRtId = r.RtIdDest;
             string ruleId = r.RuleId;
-            BOTable recSrc = acw(ruleId, recMatchTmp);
+            BOTable recSrc = LoadTempTable(ruleId, recMatchTmp);
 
             string tmpStr = "";
             // The template is loaded only when batchRuleCanPic is false; otherwise yn is used as
@@ -202,7 +202,7 @@ using CLDBCommon;
             // group's operator and the modified count from the workflow step.
             InitLockAndHiddenInf(destRtId, sessionUserId, modified, false);
 
-            List<cy> linkDefs = abm(destRtId, ym.afj, false);
+            List<cy> linkDefs = GetFldStds(destRtId, ym.afj, false);
             bool hasLinkDefs = linkDefs.Count > 0;
 
             string rcId = "";
@@ -315,11 +315,11 @@ using CLDBCommon;
                                     fldId = int.Parse(fldName.Substring(1));
                                     fld = rt.Fields.ItemById(fldId);
                                     picOrLink = fld.BaseType == CESEnum_BaseType.esBaseTypePic ? CESEnum_PicOrLink.ePic : CESEnum_PicOrLink.eLink;
-                                    acv(rt.Style, fld, rowNo, 0, ref row, ref col);
+                                    AdjustRowCol(rt.Style, fld, rowNo, 0, ref row, ref col);
                                     linkVal = "";
                                     if (fld.BaseType == CESEnum_BaseType.esBaseTypePic && !picKeys.ContainsKey(fldVal))
                                     {
-                                        picKeys.Add(fldVal, act(tmpPath, fldVal));
+                                        picKeys.Add(fldVal, GetPicMd5(tmpPath, fldVal));
                                     }
                                     // The same picture in the same field within one group reuses
                                     // the first created link instead of creating it again; links
@@ -332,7 +332,7 @@ using CLDBCommon;
                                     {
                                         if (isDataValidationList)
                                         {
-                                            acu(picOrLink, fldVal, ref linkVal, destRtId, rcId, tmpPath, grpKey, fld.SheetId, fldId, row, col, true, refFile);
+                                            CopyPicOrLink(picOrLink, fldVal, ref linkVal, destRtId, rcId, tmpPath, grpKey, fld.SheetId, fldId, row, col, true, refFile);
                                         }
                                         else
                                         {
@@ -376,7 +376,7 @@ using CLDBCommon;
                 return;
             }
             string ruleId = r.RuleId;
-            acw(ruleId, recMatchTmp);
+            LoadTempTable(ruleId, recMatchTmp);
             cRuleNewWordRepo wordRepo = new cRuleNewWordRepo();
             wordRepo.Connect(m_oDba);
             cRuleNewWord krr = wordRepo.GetOne(r.RuleId, false);

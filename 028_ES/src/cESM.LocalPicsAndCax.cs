@@ -168,7 +168,7 @@ using Newtonsoft.Json;
                     // not outlive its data.
                     recNo = rsOfPara.get_fieldsInt("rn", 0);
                     colNo = rsOfPara.get_fieldsInt("cn", 0);
-                    acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
+                    AdjustRowCol(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -217,7 +217,7 @@ using Newtonsoft.Json;
                 barCodeInfo = "";
                 recNo = rsOfPara.get_fieldsInt("rn", 0);
                 colNo = rsOfPara.get_fieldsInt("cn", 0);
-                acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
+                AdjustRowCol(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                 //delete from pic table before update or insert
                 tab.ClearFilter();
@@ -335,7 +335,7 @@ using Newtonsoft.Json;
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
 
-                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
+                    AdjustRowCol(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -430,7 +430,7 @@ using Newtonsoft.Json;
                 {
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
-                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
+                    AdjustRowCol(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     tab.ClearFilter();
                     tab.SetFilter("kk", kk);

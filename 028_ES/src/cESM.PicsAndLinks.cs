@@ -26,7 +26,7 @@ public partial class cESM : BaseDBOperator {
 		yq = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
-		List<cy> tRts = abm(sUnionId_, ym.afj, false);
+		List<cy> tRts = GetFldStds(sUnionId_, ym.afj, false);
 		//为每条报告添加联增数据
 		string sRcIdsCompare = rcIdsCompare;
 		string[] aRcIdsCompare = sRcIdsCompare.Split(',');

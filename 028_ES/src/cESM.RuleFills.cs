@@ -11,7 +11,7 @@ using System.Reflection.Emit;
 public partial class cESM : BaseDBOperator
 {
     // 填充目的表中的图片和链接字段
-    void acb(IESRecordset rs, cRuleBase rule, bool hasTrans, string destColLabel, string defaultPrefix, bool forceCopy = false)
+    void FillPicAndLinkFlds(IESRecordset rs, cRuleBase rule, bool hasTrans, string destColLabel, string defaultPrefix, bool forceCopy = false)
     {
         string prefix = "";
         if (string.IsNullOrEmpty(this.tmpSession.Key))
@@ -98,7 +98,7 @@ public partial class cESM : BaseDBOperator
         string sqlStr = "";
         CESEnum_PicOrLink picOrLink = CESEnum_PicOrLink.ePic;
         // drawnPics maps "rcId|rtfId|picKey" to a value already produced in this call, for example
-        // "R1|12|k" to its stored picture. picKeys caches act() per cell reference, so act() runs
+        // "R1|12|k" to its stored picture. picKeys caches GetPicMd5() per cell reference, so GetPicMd5() runs
         // once per distinct cellRef.
         Dictionary<string, string> drawnPics = new Dictionary<string, string>();
         Dictionary<string, string> picKeys = new Dictionary<string, string>();
@@ -203,7 +203,7 @@ public partial class cESM : BaseDBOperator
 
                         if (field.BaseType == CESEnum_BaseType.esBaseTypePic && !picKeys.ContainsKey(cellRef))
                         {
-                            picKeys.Add(cellRef, this.act(prefix, cellRef));
+                            picKeys.Add(cellRef, this.GetPicMd5(prefix, cellRef));
                         }
                         // The same picture for the same record and template field is reused rather
                         // than drawn again. Links are never cached and are produced on every row.
@@ -215,7 +215,7 @@ public partial class cESM : BaseDBOperator
                         {
                             if (forceCopy || !found)
                             {
-                                this.acu(picOrLink, cellRef, ref fillValue, rtId, rcId, prefix, "", sheetId, rtfId, rf, cf, true, destColLabel);
+                                this.CopyPicOrLink(picOrLink, cellRef, ref fillValue, rtId, rcId, prefix, "", sheetId, rtfId, rf, cf, true, destColLabel);
                             }
                             else
                             {
@@ -533,7 +533,7 @@ public partial class cESM : BaseDBOperator
     }
 
     // 更新人员信息
-    private void acg(IESRecordset rs, cRuleBase rule, string rcId, string wkDirKey)
+    private void UpdateUserInfo(IESRecordset rs, cRuleBase rule, string rcId, string wkDirKey)
     {
         if (rs.eof)
         {

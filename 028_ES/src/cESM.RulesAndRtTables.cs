@@ -557,7 +557,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleUpd || rule.RuleType == Enum_RuleType.eRuleInsDetail)
                             {
-                                acb(rs, rule, serverSide, rcId, kk, isLocal);
+                                FillPicAndLinkFlds(rs, rule, serverSide, rcId, kk, isLocal);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleMail)
                             {
@@ -565,7 +565,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleUser)
                             {
-                                acg(rs, rule, rcId, kk);
+                                UpdateUserInfo(rs, rule, rcId, kk);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleNewWord)
                             {

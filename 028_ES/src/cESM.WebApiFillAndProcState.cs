@@ -28,7 +28,7 @@ public partial class cESM : BaseDBOperator
         BOTable bt = null;
         if (rs != null)
         {
-            bt = acw(tableName, rs);
+            bt = LoadTempTable(tableName, rs);
         }
 
         string reqContent = "", respContent = "";
@@ -65,7 +65,7 @@ public partial class cESM : BaseDBOperator
         Dictionary<string, cESM.bf> tbIds = new Dictionary<string, cESM.bf>();
         if (bt != null)
         {
-            acs(fillManner, tableName, ref tbIds, bt, distinctFromSelf, esWa);
+            GroupApiRows(fillManner, tableName, ref tbIds, bt, distinctFromSelf, esWa);
         }
         // With no grouped rows (no recordset, or nothing produced by acs), a request rule still
         // sends one call with an empty kk; a writer rule does nothing.
@@ -189,7 +189,7 @@ public partial class cESM : BaseDBOperator
                 {
                     // The query result replaces the temp table named by webApiId, so the lookups
                     // below read the rows the reply produced.
-                    acw(webApiId, rs);
+                    LoadTempTable(webApiId, rs);
                 }
 
                 string sql_srcCol = "select {0} from {1} where kk='{2}'";
@@ -255,7 +255,7 @@ public partial class cESM : BaseDBOperator
     /// the apiT tables. All body fields are used as grouping columns; any non-body field switches
     /// to per-group keys built from the min rowid of equal body values.
     /// </summary>
-    private void acs(ESRuleApi_FillManner fillManner, string bt, ref Dictionary<string, cESM.bf> tbIds, BOTable rs, Boolean distinct, ESWebApi esWa)
+    private void GroupApiRows(ESRuleApi_FillManner fillManner, string bt, ref Dictionary<string, cESM.bf> tbIds, BOTable rs, Boolean distinct, ESWebApi esWa)
     {
         string rtf;
         //条件：只要有一个RT是横向表，那么以横向表所在行的ID为表的KK，否则取全局唯一的kk
@@ -389,7 +389,7 @@ public partial class cESM : BaseDBOperator
     /// Returns the MD5 of the stored picture file for this kk and name, or the name itself when no
     /// row exists or any error occurs.
     /// </summary>
-    private string act(string cjId, string name)
+    private string GetPicMd5(string cjId, string name)
     {
         try
         {
@@ -413,7 +413,7 @@ public partial class cESM : BaseDBOperator
     /// Copies a picture or link row under a temporary kk. If nothing is copied, a new entry is
     /// added; otherwise the copied row is passed on. The temporary rows are then deleted.
     /// </summary>
-    private void acu(CESEnum_PicOrLink eType, string name, ref string no, string display, string fileName, string rcId, string cjId, int r, int c, int h, int w, bool isPubLink = false, string author = "")
+    private void CopyPicOrLink(CESEnum_PicOrLink eType, string name, ref string no, string display, string fileName, string rcId, string cjId, int r, int c, int h, int w, bool isPubLink = false, string author = "")
     {
         if (string.IsNullOrEmpty(cjId))
         {
@@ -470,7 +470,7 @@ public partial class cESM : BaseDBOperator
     /// <summary>
     /// 根据类型修正r,c参数
     /// </summary>
-    private void acv(CESEnum_TabStyle cType, ESRtField fld, int rr0, int cc0, ref int r, ref int c)
+    private void AdjustRowCol(CESEnum_TabStyle cType, ESRtField fld, int rr0, int cc0, ref int r, ref int c)
     {
         switch (cType)
         {
@@ -510,7 +510,7 @@ public partial class cESM : BaseDBOperator
     /// before loading rs. A table from the cache keeps the schema built on its first use even if rs
     /// has different columns.
     /// </summary>
-    internal BOTable acw(string tableName, IESRecordset rs)
+    internal BOTable LoadTempTable(string tableName, IESRecordset rs)
     {
         //临时表
         BOTable tab;
@@ -801,7 +801,7 @@ public partial class cESM : BaseDBOperator
             // were derived from.
             for (int i = ids.Length - 1; i >= 0; i--)
             {
-                this.acy(ids[i], ref delWiIds, ref saveResult);
+                this.RemoveWorkItems(ids[i], ref delWiIds, ref saveResult);
             }
             this.delSmQSend(delWiIds, m_oDba);
 
@@ -855,7 +855,7 @@ public partial class cESM : BaseDBOperator
     /// handled directly. Otherwise completed items are rolled back, and the last item, if parallel,
     /// must not be open or saved.
     /// </summary>
-    private void acy(string Id, ref string delWiIds, ref cSaveResult saveResult)
+    private void RemoveWorkItems(string Id, ref string delWiIds, ref cSaveResult saveResult)
     {
         string rcId = "";
         cWorkItemRepo cwr = new cWorkItemRepo();

@@ -105,7 +105,7 @@ public partial class cESM : BaseDBOperator
             yn.dgs();
             yq = GetRtTables(rtId);
             // The fields the client gave a value for are not searched again.
-            List<cy> flds = abm(rtId, ym.afj, true);
+            List<cy> flds = GetFldStds(rtId, ym.afj, true);
             if (!string.IsNullOrEmpty(datas))
             {
                 XmlDocument xmlDoc = new XmlDocument();

@@ -671,7 +671,7 @@ using CLDBCommon;
                 InitLockAndHiddenInf(rtId, uId, tId, false);
                 yn.dgs();
                 yq = GetRtTables(rtId);
-                List<cy> flds = abm(rtId, ym.afj, true);
+                List<cy> flds = GetFldStds(rtId, ym.afj, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
                 // datas is a root of elements with Id and v attributes. The first v for each Id
