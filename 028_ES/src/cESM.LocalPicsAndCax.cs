@@ -277,7 +277,7 @@ using Newtonsoft.Json;
         /// <summary>
         /// Records one existing picture file for field rtfId on every row of table rttId in case
         /// kk. The field gets fileName, and case_pic gets an entry at the cell given by
-        /// acv. Exceptions are reported through SetErr and a false result.
+        /// AdjustRowCol. Exceptions are reported through SetErr and a false result.
         /// </summary>
         public bool InsertPicToLocalDB(String kk, String rtId, int rttId, int rtfId,
             String fileName, String path, int w = 102, int h = 126)

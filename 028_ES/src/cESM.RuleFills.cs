@@ -180,7 +180,7 @@ public partial class cESM : BaseDBOperator
                         }
                         // found is true when the fill expression names a field of a created table
                         // as "Table.Field". Such fields are filled through zj.cbg; all others, or
-                        // every field when forceCopy is set, go through acu.
+                        // every field when forceCopy is set, go through CopyPicOrLink.
                         found = false;
                         foreach (ESRtTable current in this.yq)
                         {

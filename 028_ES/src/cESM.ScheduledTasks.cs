@@ -495,7 +495,7 @@ public partial class cESM : BaseDBOperator
     /// Loads case rcId (work item wiId) into the local tables under kk for a save made here as
     /// userId: its rows, pictures and links; the preset values autoCommitData
     /// (GetAutoCommitDataXml: Data Id=RtfId v=value) are written over its fields, and the standard
-    /// values of stdList (abm) filled in.
+    /// values of stdList (GetFldStds) filled in.
     /// </summary>
     private cRuleQrys GetRuleQuerys(string rtId, int wftId)
     {

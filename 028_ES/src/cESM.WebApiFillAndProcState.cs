@@ -67,7 +67,7 @@ public partial class cESM : BaseDBOperator
         {
             GroupApiRows(fillManner, tableName, ref tbIds, bt, distinctFromSelf, esWa);
         }
-        // With no grouped rows (no recordset, or nothing produced by acs), a request rule still
+        // With no grouped rows (no recordset, or nothing produced by GroupApiRows), a request rule still
         // sends one call with an empty kk; a writer rule does nothing.
         if (tbIds.Count == 0)
         {
