@@ -395,7 +395,7 @@ public partial class cESM : BaseDBOperator
                 // When any work item ids are given, rcIds and wiIds are paired by position, so
                 // wiIds must have at least as many entries as rcIds or array2[i] throws. That
                 // exception is caught below and returns false.
-                if (adp(ref openTime, array[i], enableShareDoc, flag ? array2[i] : "", "", ignoreOpenState))
+                if (CheckOutOne(ref openTime, array[i], enableShareDoc, flag ? array2[i] : "", "", ignoreOpenState))
                 {
                     Pubfunc.f_appItemToList(array[i], ref text, ",");
                     if (flag)
@@ -421,20 +421,20 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private bool adp(ref DateTime openTime, string rcId, bool enableShareDoc, string wiId = "", string rtId = "", bool ignoreOpenState = false)
+    private bool CheckOutOne(ref DateTime openTime, string rcId, bool enableShareDoc, string wiId = "", string rtId = "", bool ignoreOpenState = false)
     {
-        if (!string.IsNullOrEmpty(rtId) && !ads(rtId))
+        if (!string.IsNullOrEmpty(rtId) && !TmpNotCheckedOut(rtId))
         {
             return false;
         }
         if (string.IsNullOrEmpty(wiId))
         {
-            return adq(ref openTime, rcId, yj.UserId, yj.UserName, enableShareDoc, ignoreOpenState);
+            return CheckOutCase(ref openTime, rcId, yj.UserId, yj.UserName, enableShareDoc, ignoreOpenState);
         }
-        return adr(rcId, wiId, yj.UserId, yj.UserName, enableShareDoc);
+        return CheckOutWorkItem(rcId, wiId, yj.UserId, yj.UserName, enableShareDoc);
     }
 
-    private bool adq(ref DateTime openTime, string rcId, int userId, string userName, bool enableShareDoc, bool ignoreOpenState)
+    private bool CheckOutCase(ref DateTime openTime, string rcId, int userId, string userName, bool enableShareDoc, bool ignoreOpenState)
     {
         string text = "";
         text = (enableShareDoc ? "update a set OpenState=2,OpenBy=?,OpenByName=?,OpenBySesId=? from ES_RepCase a,ES_Tmp rt where a.RcId=?" : "update a set OpenState=1,OpenBy=?,OpenByName=?,OpenBySesId=? from ES_RepCase a,ES_Tmp rt where a.RcId=?");
@@ -516,7 +516,7 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private bool adr(string rcId, string wiId, int userId, string userName, bool enableShareDoc)
+    private bool CheckOutWorkItem(string rcId, string wiId, int userId, string userName, bool enableShareDoc)
     {
         string text = "";
         cESParams cESParams = new cESParams();
@@ -558,7 +558,7 @@ public partial class cESM : BaseDBOperator
             {
                 return false;
             }
-            // As in adq, success is judged from the re-read row and not from the update counts.
+            // As in CheckOutCase, success is judged from the re-read row and not from the update counts.
             if (!enableShareDoc && iESRecordset.get_fieldsInt("State") == 1 && iESRecordset.get_fieldsInt("CheckoutBy") == userId)
             {
                 return true;
@@ -580,7 +580,7 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private bool ads(string rtId)
+    private bool TmpNotCheckedOut(string rtId)
     {
         if (string.IsNullOrEmpty(rtId))
         {

@@ -889,7 +889,7 @@ using CLDBCommon;
                     // starts.
                     if (enableShareDoc || rch.Opened == false || (rch.Opened == true && ked == true))
                     {
-                        if (!adp(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
+                        if (!CheckOutOne(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
                     }
                 }
                 this.BeginTrans(ref fa);
