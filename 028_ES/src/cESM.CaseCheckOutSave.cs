@@ -30,7 +30,7 @@ public partial class cESM : BaseDBOperator
         return zj.caz(key, ref file, option);
     }
 
-    private void adk(string kk, string rtId, string rcId, string wiId = "", bool isImport = false, bool isDocParaEdit = false)
+    private void LoadCaseTables(string kk, string rtId, string rcId, string wiId = "", bool isImport = false, bool isDocParaEdit = false)
     {
         ESRtTables eSRtTables = GetRtTables(rtId);
         bool isNeedSaveXTabRowCol = false;
@@ -50,21 +50,21 @@ public partial class cESM : BaseDBOperator
                 switch (item.Style)
                 {
                     case CESEnum_TabStyle.simple:
-                        adl(kk, item, rcId, wiId, isImport);
+                        LoadSimpleTable(kk, item, rcId, wiId, isImport);
                         break;
                     case CESEnum_TabStyle.byRow:
                     case CESEnum_TabStyle.byCol:
-                        adm(kk, item, ref isNeedSaveXTabRowCol, rcId, wiId, isImport, 0, isDocParaEdit);
+                        LoadListTable(kk, item, ref isNeedSaveXTabRowCol, rcId, wiId, isImport, 0, isDocParaEdit);
                         break;
                     case CESEnum_TabStyle.cross:
-                        adn(kk, item, rcId, wiId, isImport);
+                        LoadCrossTable(kk, item, rcId, wiId, isImport);
                         break;
                 }
             }
         }
     }
 
-    private void adl(string kk, ESRtTable pTab, string rcId, string wiId = "", bool isImport = false)
+    private void LoadSimpleTable(string kk, ESRtTable pTab, string rcId, string wiId = "", bool isImport = false)
     {
         BOTable bOTable = pTab.GetBOTable();
         bOTable.JoinTrans(localDba);
@@ -73,14 +73,14 @@ public partial class cESM : BaseDBOperator
         {
             ThrowError(bOTable.ErrInfo);
         }
-        IESRecordset boTableRecsFromWritedDb = ado(pTab, rcId, wiId);
+        IESRecordset boTableRecsFromWritedDb = QueryStoredRows(pTab, rcId, wiId);
         if (boTableRecsFromWritedDb.eof)
         {
             // When no work item copy exists, the method tries again against the record's own rows.
             // The recursive call has no wiId, so it cannot loop.
             if (!string.IsNullOrEmpty(wiId))
             {
-                adl(kk, pTab, rcId);
+                LoadSimpleTable(kk, pTab, rcId);
             }
             else
             {
@@ -107,7 +107,7 @@ public partial class cESM : BaseDBOperator
                 text = $"F{field.Id}";
                 if (field.IsVirtual)
                 {
-                    // Virtual fields have no stored column (ado skips them). On import, identity,
+                    // Virtual fields have no stored column (QueryStoredRows skips them). On import, identity,
                     // auto-id and system-variable fields are not copied, so they can be generated
                     // anew.
                     flag = true;
@@ -157,7 +157,7 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private void adm(string kk, ESRtTable pTab, ref bool isNeedSaveXTabRowCol, string rcId, string wiId = "", bool isImport = false, int headMark = 0, bool isDocParaEdit = false)
+    private void LoadListTable(string kk, ESRtTable pTab, ref bool isNeedSaveXTabRowCol, string rcId, string wiId = "", bool isImport = false, int headMark = 0, bool isDocParaEdit = false)
     {
         bool flag = pTab.Style == CESEnum_TabStyle.cross;
         BOTable bOTable = pTab.GetBOTableForCross(headMark);
@@ -167,7 +167,7 @@ public partial class cESM : BaseDBOperator
         {
             ThrowError(bOTable.ErrInfo);
         }
-        IESRecordset boTableRecsFromWritedDb = ado(pTab, rcId, wiId, flag ? headMark : (-1));
+        IESRecordset boTableRecsFromWritedDb = QueryStoredRows(pTab, rcId, wiId, flag ? headMark : (-1));
         int num = 0;
         bool flag2 = false;
         object value = null;
@@ -273,17 +273,17 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private void adn(string kk, ESRtTable pTab, string rcId, string wiId, bool isImport = false)
+    private void LoadCrossTable(string kk, ESRtTable pTab, string rcId, string wiId, bool isImport = false)
     {
         bool isNeedSaveXTabRowCol = false;
         // Row headers (1) and column headers (2) are loaded before the body (0). The remapping
         // updates below join the body to T{id}_1 and T{id}_2 through rn0, so they need the header
         // tables already rebuilt under this kk.
-        adm(kk, pTab, ref isNeedSaveXTabRowCol, rcId, wiId, isImport, 1);
+        LoadListTable(kk, pTab, ref isNeedSaveXTabRowCol, rcId, wiId, isImport, 1);
         bool isNeedSaveXTabRowCol2 = false;
-        adm(kk, pTab, ref isNeedSaveXTabRowCol2, rcId, wiId, isImport, 2);
+        LoadListTable(kk, pTab, ref isNeedSaveXTabRowCol2, rcId, wiId, isImport, 2);
         bool isNeedSaveXTabRowCol3 = false;
-        adm(kk, pTab, ref isNeedSaveXTabRowCol3, rcId, wiId, isImport);
+        LoadListTable(kk, pTab, ref isNeedSaveXTabRowCol3, rcId, wiId, isImport);
         string text = "";
         cESParams paramsObj = new cESParams();
         DBHelper.SetCol(ref paramsObj, "kk", kk);
@@ -307,7 +307,7 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private IESRecordset ado(ESRtTable pTab, string rcId, string wiId = "", int xTabHeadMark = -1)
+    private IESRecordset QueryStoredRows(ESRtTable pTab, string rcId, string wiId = "", int xTabHeadMark = -1)
     {
         string text = "";
         string text2 = "";
@@ -757,12 +757,12 @@ public partial class cESM : BaseDBOperator
                         {
                             case CESEnum_TabStyle.byRow:
                             case CESEnum_TabStyle.byCol:
-                                adm(kk, item, ref isNeedSaveXTabRowCol, rcId, wiId);
+                                LoadListTable(kk, item, ref isNeedSaveXTabRowCol, rcId, wiId);
                                 text3 = string.Format("update T{0} set Mark = 1 where kk=?", item.Id);
                                 localDba.ExecSql(ref text3, cESParams);
                                 break;
                             case CESEnum_TabStyle.cross:
-                                adn(kk, item, rcId, wiId);
+                                LoadCrossTable(kk, item, rcId, wiId);
                                 text3 = string.Format("update T{0}_0 set Mark = 1 where kk=?", item.Id);
                                 localDba.ExecSql(ref text3, cESParams);
                                 text3 = string.Format("update T{0}_1 set Mark = 1 where kk=?", item.Id);

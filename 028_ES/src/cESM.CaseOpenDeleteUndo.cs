@@ -942,7 +942,7 @@ using CLDBCommon;
 
                 // The work item id is recorded for the download only when temp-saved data was
                 // found.
-                adk(ki, kh, rcId, ked2 ? wiId : "", false, false);
+                LoadCaseTables(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
                 if (!readOnly && !string.IsNullOrEmpty(ym.afj))
                 {

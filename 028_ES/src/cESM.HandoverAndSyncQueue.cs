@@ -702,7 +702,7 @@ public partial class cESM : BaseDBOperator
         InitLockAndHiddenInf(rtId, 1, wftId, false);
         yn.dgs();
 
-        adk(id, rtId, rcId, wiId, false, false);
+        LoadCaseTables(id, rtId, rcId, wiId, false, false);
 
         zj.Db2Local_(CESEnum_PicOrLink.ePic, id, rcId, "", "", false, false);
         zj.Db2Local_(CESEnum_PicOrLink.eLink, id, rcId, "", "", false, false);

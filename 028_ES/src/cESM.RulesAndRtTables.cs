@@ -502,7 +502,7 @@ using System.Collections.Generic;
                 {
                     kk = Pubfunc.GetRndName();
                     RefreshTmp(rtId, true);
-                    adk(kk, rtId, rcId, "", false, false);
+                    LoadCaseTables(kk, rtId, rcId, "", false, false);
                 }
             }
             agent.InitForApp(rtId, userId, rcId, kk, wftName, null, null, true);

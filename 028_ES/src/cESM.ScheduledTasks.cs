@@ -569,7 +569,7 @@ public partial class cESM : BaseDBOperator
     private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null, bool isImport = false)
     {
         yq = GetRtTables(rtId);
-        adk(kk, rtId, rcId, wiId, isImport);
+        LoadCaseTables(kk, rtId, rcId, wiId, isImport);
         zj.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
         zj.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
         if (!string.IsNullOrEmpty(autoCommitData))

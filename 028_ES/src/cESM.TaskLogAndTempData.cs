@@ -248,7 +248,7 @@ public partial class cESM: BaseDBOperator
         // The temporary structures are refreshed before the case data is copied in under the new
         // key.
         RefreshTmp(rtId, true);
-        adk(kk, rtId, rcId, wiId, false, true);
+        LoadCaseTables(kk, rtId, rcId, wiId, false, true);
         // When a sub-table id is given, rows under this key whose rn differs from the given rn are
         // deleted. This keeps only row rn and drops older duplicates.
         if (rttId > 0)
