@@ -19,7 +19,7 @@ public partial class cESM : BaseDBOperator
 
         return true;
     }
-    private bool adv()
+    private bool HasMessageRules()
     {
         if (yr.Count == 0)
         {
@@ -40,7 +40,7 @@ public partial class cESM : BaseDBOperator
         return false;
     }
 
-    private void adw(ref bool hasPic, ref bool hasLink, ref bool hasSpecial, bool ifPrepare = true)
+    private void FindPicLinkSpecialFlds(ref bool hasPic, ref bool hasLink, ref bool hasSpecial, bool ifPrepare = true)
     {
         foreach (ESRtTable tab in yq)
         {
@@ -92,7 +92,7 @@ public partial class cESM : BaseDBOperator
     /// <param name="userId">操作者ID</param>
     /// <param name="autoCommitType">自动提交类型</param>
     /// <returns></returns>
-    private bool adx(string dataKey, string rtId, string rcId, ref cSaveResult saveResult, bool ifAdd = false, string wiId = "", int step = 0, string routeId = "", bool ifTmpSave = false, int userId = 0, string extInfo = "", bool ifNoRule = false, bool hasPic = false, bool hasLink = false, bool hasSpecial = false, bool ifConvert = false, string extParam = "", string memo = "", Enum_AutoCommitType autoCommitType = Enum_AutoCommitType.None)
+    private bool SaveCase(string dataKey, string rtId, string rcId, ref cSaveResult saveResult, bool ifAdd = false, string wiId = "", int step = 0, string routeId = "", bool ifTmpSave = false, int userId = 0, string extInfo = "", bool ifNoRule = false, bool hasPic = false, bool hasLink = false, bool hasSpecial = false, bool ifConvert = false, string extParam = "", string memo = "", Enum_AutoCommitType autoCommitType = Enum_AutoCommitType.None)
     {
         if (userId == 0)
         {
@@ -143,7 +143,7 @@ public partial class cESM : BaseDBOperator
         {
             if (tab.Created)
             {
-                ady(tab, dataKey, rcId, ifAdd, wiId, ifTmpSave, "", picLinkMap);
+                SaveTabData(tab, dataKey, rcId, ifAdd, wiId, ifTmpSave, "", picLinkMap);
             }
         }
 
@@ -279,7 +279,7 @@ public partial class cESM : BaseDBOperator
         return true;
     }
 
-    private void ady(ESRtTable tab, string dataKey, string rcId, bool ifAdd = false, string wiId = "", bool ifTmpSave = false, string excludeFldIds = "", Dictionary<string, string> picLinkMap = null)
+    private void SaveTabData(ESRtTable tab, string dataKey, string rcId, bool ifAdd = false, string wiId = "", bool ifTmpSave = false, string excludeFldIds = "", Dictionary<string, string> picLinkMap = null)
     {
         bool tmpExists = false;
         string tmpTable = "S" + m_oConnState.loginInfo.sesId + "_T" + tab.Id;
@@ -719,7 +719,7 @@ public partial class cESM : BaseDBOperator
                 cwi = cwis.Item(wiId);//更新WI的规则-如果自动创建WI的规则中被重新创建，则要保留原来的refId
             }
 
-            aea(cwi, ref delWiIds);
+            RestoreWiToPending(cwi, ref delWiIds);
             Pubfunc.f_appItemToList(cwi.RcId, ref sRcIds);
 
             InsertSyncQueue(CESEnum_SyncQueueOp.Repear, st.db, cwi.RtId, "", wiId); //YQC-1883 入队列
@@ -780,7 +780,7 @@ public partial class cESM : BaseDBOperator
         }
     }
 
-    private void aea(cWorkItem wi, ref string delWiIds)
+    private void RestoreWiToPending(cWorkItem wi, ref string delWiIds)
     {
         //将案件工作项恢复到待提交状态
 

@@ -631,7 +631,7 @@ public partial class cESM : BaseDBOperator
             bool isNormalSave = false;
             bool isStandSave = false;
             bool isCasePromiseSave = false;
-            adw(ref isNormalSave, ref isStandSave, ref isCasePromiseSave, true);
+            FindPicLinkSpecialFlds(ref isNormalSave, ref isStandSave, ref isCasePromiseSave, true);
             // Steps before BeginTrans run outside the transaction. From here on, any exception
             // rolls back in the catch, and EndTrans runs in finally unless isCaxForm is set.
             BeginTrans(ref flag2);
@@ -650,7 +650,7 @@ public partial class cESM : BaseDBOperator
                 zj.SaveRcFile_(rtId, rcId, formFile);
             }
             cSaveResult = new cSaveResult();
-            if (!adx(kk, rtId, rcId, ref cSaveResult, isNewCase, wiId, wftId, wftName, temporary, userId, nextWfts, wiReadOnly, isNormalSave, isStandSave, isCasePromiseSave, false, "", formFile, Enum_AutoCommitType.None))
+            if (!SaveCase(kk, rtId, rcId, ref cSaveResult, isNewCase, wiId, wftId, wftName, temporary, userId, nextWfts, wiReadOnly, isNormalSave, isStandSave, isCasePromiseSave, false, "", formFile, Enum_AutoCommitType.None))
             {
                 return false;
             }
@@ -775,7 +775,7 @@ public partial class cESM : BaseDBOperator
                 }
             }
 
-            if (adv())
+            if (HasMessageRules())
             {
                 cIMA.SendMsgNotify(m_oConnState, CESEnum_IMesop.esopRuleMessageApply);
             }

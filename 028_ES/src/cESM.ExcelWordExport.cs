@@ -226,7 +226,7 @@ using CLDBCommon;
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.
                 saveRes.clear();
-                adx(grpKey, destRtId, rcId, ref saveRes, true, wiId, modified, workers, autoCommit, rd.sa1, "", false, isInclHyper, isInclLink, isInclHyper, true, workerName, "", Enum_AutoCommitType.None);
+                SaveCase(grpKey, destRtId, rcId, ref saveRes, true, wiId, modified, workers, autoCommit, rd.sa1, "", false, isInclHyper, isInclLink, isInclHyper, true, workerName, "", Enum_AutoCommitType.None);
                 Pubfunc.f_mergeSet(saveRes.newNormalWiIds, ref b.newNormalWiIds, ',');
                 Pubfunc.f_mergeSet(saveRes.ReSaveRcIds, ref b.ReSaveRcIds, ',');
                 // OpenIds entries have the form "rcId:wiId", e.g. "R12:W34"; wiId is empty when no

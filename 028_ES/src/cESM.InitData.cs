@@ -904,7 +904,7 @@ using ESCore;
 					turnoverOpUid = this.yj.UserId;
 				}
 				this.aeh(text2, rtId, text, oprc, turnoverOpUid, "", null);
-				this.adx(text2, rtId, text, ref saveResult, skipCheckWorkFlowRights, oprc, wfRightsParam, "", skipCheckWorkFlowRights, turnoverOpUid, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
+				this.SaveCase(text2, rtId, text, ref saveResult, skipCheckWorkFlowRights, oprc, wfRightsParam, "", skipCheckWorkFlowRights, turnoverOpUid, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
 				// Newly created work item ids are appended to the same wiIds list that supplied
 				// the input ids.
 				Pubfunc.f_appItemToList(saveResult.newNormalWiIds, ref wiIds, ",", false);

@@ -170,7 +170,7 @@ public partial class cESM : BaseDBOperator
                 bool hasPicLink = false;
                 bool hasFile = false;
                 bool hasNote = false;
-                this.adw(ref hasPicLink, ref hasFile, ref hasNote, true);
+                this.FindPicLinkSpecialFlds(ref hasPicLink, ref hasFile, ref hasNote, true);
                 // Restored immediately, so only GetAutoStdId sees rtts through yq.
                 this.yq = save1;
                 BOTable picTable = this.yn.dhr("case_pic", true);
@@ -285,7 +285,7 @@ public partial class cESM : BaseDBOperator
                         {
                             continue;
                         }
-                        this.ady(rtt, kk, rcId, true, "", false, "", picRndName);
+                        this.SaveTabData(rtt, kk, rcId, true, "", false, "", picRndName);
                         
                     }
                 }

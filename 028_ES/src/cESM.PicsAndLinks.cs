@@ -51,7 +51,7 @@ public partial class cESM : BaseDBOperator {
 			aeh(sCurRcid1, sUnionId_, sCurRcid, "", iId, "", tRts);
 
 			//提交联增操作
-			adx(sCurRcid1, sUnionId_, sCurRcid, ref oRs, false, "", 0, "", false, iId, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
+			SaveCase(sCurRcid1, sUnionId_, sCurRcid, ref oRs, false, "", 0, "", false, iId, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
 
 			// Report IDs re-saved by the merge accumulate in delRc_ across all iterations.
 			Pubfunc.f_appItemToList(oRs.ReSaveRcIds, ref delRc_, ",", false);

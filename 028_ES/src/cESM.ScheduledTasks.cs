@@ -174,7 +174,7 @@ public partial class cESM : BaseDBOperator
                             
                             try
                             {
-                                bool blOk = this.adx(sWiIds, sKey, sRcId, ref oSr, false, sWiId, iTId, sTName, false, iUserId,
+                                bool blOk = this.SaveCase(sWiIds, sKey, sRcId, ref oSr, false, sWiId, iTId, sTName, false, iUserId,
                                                     "", false, false, false, false, false, "", sFileDownLoadPath, objActType);
 
                                 if (!blOk)

@@ -873,7 +873,7 @@ public partial class cESM : BaseDBOperator
             wi_single = wis.Item(0);
             if (wi_single.State != CESEnum_wiState.wiState_Com && wi_single.First > 0)
             {
-                aea(wi_single, ref delWiIds);
+                RestoreWiToPending(wi_single, ref delWiIds);
                 return;
             }
         }
@@ -911,7 +911,7 @@ public partial class cESM : BaseDBOperator
                     wi.First = 1;
                     wi.State = CESEnum_wiState.wiState_Wait;
 
-                    aea(wi, ref delWiIds);
+                    RestoreWiToPending(wi, ref delWiIds);
 
                 }
                 else if (wi.State == CESEnum_wiState.wiState_Com)
@@ -919,7 +919,7 @@ public partial class cESM : BaseDBOperator
                     reverseCommit(wi.WiId, ref delWiIds, ref parentIdAccept, ref wis, ref saveResult, true, false, false, "");
                     if (wi.First != 0)
                     {
-                        aea(wi, ref delWiIds);
+                        RestoreWiToPending(wi, ref delWiIds);
                     }
                 }
             }

@@ -122,7 +122,7 @@ public partial class cESM : BaseDBOperator
             {
                 aeh(arrId[i], rtId, arrRcId[i], arrId[i], uId, datas, flds, false);
                 RunQryRule(rules, rtId, arrRcId[i], oWi.TName, uId, arrId[i], yo);
-                if (!adx(arrId[i], rtId, arrRcId[i], ref result, false, arrId[i], oWi.TId, oWi.TName, false, uId))
+                if (!SaveCase(arrId[i], rtId, arrRcId[i], ref result, false, arrId[i], oWi.TId, oWi.TName, false, uId))
                 {
                     RollbackTrans(ref inTrans);
                     return false;

@@ -593,7 +593,7 @@ using CLDBCommon;
             bool copyRelation = false;
             bool copyData = false;
             //备份图片 ,备份关系，备份数据
-            adw(ref copyPic, ref copyRelation, ref copyData, true);
+            FindPicLinkSpecialFlds(ref copyPic, ref copyRelation, ref copyData, true);
             Dictionary<string, string> fields = new Dictionary<string, string>();
             string typeId = "";
             if (copyPic || copyRelation)
@@ -619,7 +619,7 @@ using CLDBCommon;
             {
                 if (rt.Created)
                 {
-                    ady(rt, kk, rcId, false, firstWiId, false, wTasks, fields);
+                    SaveTabData(rt, kk, rcId, false, firstWiId, false, wTasks, fields);
                 }
             }
         }
