@@ -59,18 +59,18 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 干：对记录kk中为空的自增自动ID、系统变量字段取值填入，再初始化值集标准的字典
         /// </summary>
-        private void abk(string rtId, string kk, int userId, string rtfIds, string sesId, string rcId, ref string xml, string wiId = "")
+        private void FillAutoValuesAndDicts(string rtId, string kk, int userId, string rtfIds, string sesId, string rcId, ref string xml, string wiId = "")
         {
             //执行自增与系统变量标准
-            abl(rtId, kk, userId, rtfIds, sesId, rcId, ref xml, wiId, null);
+            FillAutoIdsAndSysVars(rtId, kk, userId, rtfIds, sesId, rcId, ref xml, wiId, null);
             //初始化值集标准的字典
-            abn(rtId, kk, rtfIds);
+            InitDictValues(rtId, kk, rtfIds);
         }
 
         /// <summary>
         /// 获取user信息并执行自增自动id,执行系统变量
         /// </summary>
-        private void abl(string rtId, string kk, int userId, string rtfIds, string sesId, string rcId, ref string xml, string wiId = "", List<cy> stdList = null)
+        private void FillAutoIdsAndSysVars(string rtId, string kk, int userId, string rtfIds, string sesId, string rcId, ref string xml, string wiId = "", List<cy> stdList = null)
         {
             List<cy> items = stdList;
             if (items == null)
@@ -158,7 +158,7 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 干：取rtId中StdType=3的字段，保存到case_dd与case_dd_rf，再初始化各字典的值
         /// </summary>
-        private void abn(string rtId, string kk, string rtfIds)
+        private void InitDictValues(string rtId, string kk, string rtfIds)
         {
             BOTable ht = null;
             ht = yn.dhr("", true);

@@ -578,7 +578,7 @@ using ESBasic;
                 if (!string.IsNullOrEmpty(ym.afj))
                 {
                     //一定要在完成所有的数据拷贝后再执行计算器否则公式中对相关字段引用的值不对.
-                    abk(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
+                    FillAutoValuesAndDicts(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
                 abp(rtId, kk);

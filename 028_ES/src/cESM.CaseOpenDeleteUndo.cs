@@ -946,7 +946,7 @@ using CLDBCommon;
 
                 if (!readOnly && !string.IsNullOrEmpty(ym.afj))
                 {
-                    abk(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    FillAutoValuesAndDicts(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
                 abp(result.rtId, result.kk);
 

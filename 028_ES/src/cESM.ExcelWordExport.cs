@@ -221,7 +221,7 @@ using CLDBCommon;
                 // group's sa1 here, not its own.
                 if (hasLinkDefs)
                 {
-                    abl(destRtId, grpKey, kaAll.sa1, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
+                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.sa1, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
                 }
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.

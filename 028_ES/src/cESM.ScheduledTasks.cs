@@ -592,7 +592,7 @@ public partial class cESM : BaseDBOperator
         if (stdList != null && stdList.Count > 0)
         {
             string xml = "";
-            abl(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
+            FillAutoIdsAndSysVars(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
         }
     }
 

@@ -95,11 +95,11 @@ public partial class cESM : BaseDBOperator
                 ThrowError(eswar.ErrInfo);
             }
             // Only rules whose expression refers to the web API body variable can feed the reply
-            // back into the request tables; when acr reports rows updated, the request is rebuilt
+            // back into the request tables; when FillFromApiReply reports rows updated, the request is rebuilt
             // with that kk so the next call carries the refreshed values.
             if (expr.Contains(cRuleBase.cst_SysVar_WebApiBody))
             {
-                if (acr(expr, distinctFromSelf, respContent, lastKk, fillManner, dataIn, webApiId))
+                if (FillFromApiReply(expr, distinctFromSelf, respContent, lastKk, fillManner, dataIn, webApiId))
                 {
                     // Headers are cleared before the rebuild so the second _Call produces them
                     // afresh instead of reusing the ones from the first call.
@@ -123,7 +123,7 @@ public partial class cESM : BaseDBOperator
     /// reply, or no body fields whose expression uses the body variable, returns false with no
     /// database work.
     /// </summary>
-    private Boolean acr(string expr, bool distinct, string respContent, string lastKk, ESRuleApi_FillManner fillManner, Enum_DataIn dataIn, string webApiId)
+    private Boolean FillFromApiReply(string expr, bool distinct, string respContent, string lastKk, ESRuleApi_FillManner fillManner, Enum_DataIn dataIn, string webApiId)
     {
         bool result = false;
         try
