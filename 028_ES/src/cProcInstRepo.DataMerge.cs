@@ -22,7 +22,7 @@ using System.Web;
             RetSubWiIds = "";
             RetSubRcIds = "";
 
-            ESRtTables SRtTables = this.gyk(TmplTask.RtId);
+            ESRtTables SRtTables = this.GetTaskRtTables(TmplTask.RtId);
             ESRtTable MainRtTable = new ESRtTable();
             ESRtField TmpField = null;
             string FldList = "";
@@ -179,7 +179,7 @@ using System.Web;
             DBHelper.SetCol(ref _parObj, "rcId0", OldRcId, CLDBCommon.ESDataTypes.esString, false);
 
             string FldExpr = "";
-            ESRtTables SRtTables = this.gyk(RtIdList);
+            ESRtTables SRtTables = this.GetTaskRtTables(RtIdList);
             foreach (ESRtTable Rttb in SRtTables)
             {
                 // Only simple-format tables that already exist are copied field by field. Other
@@ -382,7 +382,7 @@ using System.Web;
 
                 bool OnlyMainRtTable = IfCopyInFastWi;
                 // RtTable相关
-                ESRtTables SRtTables = this.gyk(WtBefTask.RtIdNew);
+                ESRtTables SRtTables = this.GetTaskRtTables(WtBefTask.RtIdNew);
                 ESRtTable WorkRtTable = null;
                 BOTable WorkBo = null;
                 BOTable WiBo = null;

@@ -15,7 +15,7 @@ public partial class cProcInstRepo : BOSet1
 
     private void gyi(cWorkItem workItem)
     {
-        ESRtTables rtTables = gyk(workItem.RtId);
+        ESRtTables rtTables = GetTaskRtTables(workItem.RtId);
         cWorkflowRepo wfRepo = new cWorkflowRepo();
         wfRepo.Connect(m_oDba);
         // The task's cleared field ids, as a comma list, are applied both to the copy into the
@@ -60,7 +60,7 @@ public partial class cProcInstRepo : BOSet1
     }
     private void gyj(cWorkItem workItem)
     {
-        ESRtTables rtTables = gyk(workItem.RtId);
+        ESRtTables rtTables = GetTaskRtTables(workItem.RtId);
         string costr = "";
         foreach (var item in rtTables)
         {
@@ -82,7 +82,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     /// <param name="rtId"></param>
     /// <returns></returns>
-    private ESRtTables gyk(string rtId)
+    private ESRtTables GetTaskRtTables(string rtId)
     {
         ESRtTables result = null;
         // A cached entry is reused only when it holds tables. A null or empty entry is reloaded,
@@ -116,11 +116,11 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     /// <param name="rtId"></param>
     /// <param name="wiId"></param>
-    private void gym(string rtId, string wiId)
+    private void DeleteWiData(string rtId, string wiId)
     {
         if (string.IsNullOrEmpty(rtId))
             return;
-        ESRtTables rtTables = gyk(rtId);
+        ESRtTables rtTables = GetTaskRtTables(rtId);
         BOTable s11bo = new BOTable();
         s11bo.JoinTrans(m_oDba);
         foreach (ESRtTable rtTable in rtTables)
@@ -140,11 +140,11 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="rtId"></param>
     /// <param name="rcId"></param>
     /// <param name="wiId"></param>
-    private void gyn(string rtId, string rcId = "", string wiId = "")
+    private void DeleteCaseData(string rtId, string rcId = "", string wiId = "")
     {
         if (string.IsNullOrEmpty(rtId))
             return;
-        ESRtTables rtTables = gyk(rtId);
+        ESRtTables rtTables = GetTaskRtTables(rtId);
         BOTable s11bo = new BOTable();
         s11bo.JoinTrans(m_oDba);
         foreach (ESRtTable rtTable in rtTables)
@@ -173,9 +173,9 @@ public partial class cProcInstRepo : BOSet1
     /// <param name="rtId"></param>
     /// <param name="taskId"></param>
     /// <param name="wiId"></param>
-    private void gyo(string rtId, int taskId, string wiId)
+    private void ClearTaskFields(string rtId, int taskId, string wiId)
     {
-        ESRtTables rtTables = gyk(rtId);
+        ESRtTables rtTables = GetTaskRtTables(rtId);
         cWorkflowRepo wfRepo = new cWorkflowRepo();
         wfRepo.Connect(m_oDba);
         string clearFieldIds = wfRepo.GetClearFldIds(taskId);
@@ -215,7 +215,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     /// <param name="rcId"></param>
     /// <param name="curWiId"></param>
-    private void gyp(string rcId, string curWiId)
+    private void FillLastRc(string rcId, string curWiId)
     {
         string costr = "";
         string wiId = curWiId;
@@ -429,7 +429,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// <param name="table"></param>
     /// <param name="rcId"></param>
     /// <param name="wiId"></param>
-    private void gyr(ESRtTable table, string rcId, string wiId)
+    private void FillWiTables(ESRtTable table, string rcId, string wiId)
     {
         //t的字段列表
         string s1 = "";
@@ -771,11 +771,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             else
                 gyz(anchorTaskType, rtId, rcId, w.TId, ref nextTaskIds, ref currWf);
 
-            // With no next task, the case state becomes 1, but gza only applies this once no work
+            // With no next task, the case state becomes 1, but SetProcStateIfDone only applies this once no work
             // item of the process has state 1 or less.
             if (string.IsNullOrEmpty(nextTaskIds))
             {
-                gza(piId, 1);
+                SetProcStateIfDone(piId, 1);
                 if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
                     prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
                 return;
@@ -823,7 +823,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 // argument set to true.
                 newWiId = createWorkItem4Task(oper, rcId, wiId, piId, nextTaskId, currWf, anchorTaskType, fillers, remark, null, !isFirstBranch);
                 Pubfunc.f_appItemToList(newWiId, ref newWiIds, ",");
-                gyy(wiId, nextTaskId);
+                DeleteOutgoingWis(wiId, nextTaskId);
                 if (nextTask.TType == CESEnum_wfTaskType.startTask || nextTask.TType == 0)
                 {
                     if (nextTask.Flag == CESEnum_wftaskCoManner.parallel)
@@ -840,7 +840,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// 删除某个wi关联的转出wi
     /// </summary>
     /// <param name="wiId"></param>
-    private void gyy(string wiId, int tid)
+    private void DeleteOutgoingWis(string wiId, int tid)
     {
         string sqlstuff = "";
         CLDBCommon.cESParams cbo;
@@ -918,7 +918,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
 
 
-    private void gza(string piId, int state)
+    private void SetProcStateIfDone(string piId, int state)
     {
         string costr = "";
         // The process state changes only when none of its work items still has State <= 1.

@@ -285,7 +285,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     private void CopyWiTableData(string rtId, string wiId)
     {
-        ESRtTables eSRtTables = this.gyk(rtId);
+        ESRtTables eSRtTables = this.GetTaskRtTables(rtId);
         CLDBCommon.cESParams parameters = new CLDBCommon.cESParams();
         string sql = "";
         sql = "select {2} a.wiId from ES_WorkItem a, ES_WorkItem b";
@@ -543,7 +543,7 @@ public partial class cProcInstRepo : BOSet1
         {
 
             cWorkItem wi = this.GetWorkItem(wiId);
-            ESRtTables rtTables = this.gyk(wi.RtId);
+            ESRtTables rtTables = this.GetTaskRtTables(wi.RtId);
             BeginTrans(ref beginTrans);
             foreach (ESRtTable current in rtTables)
             {
@@ -551,7 +551,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     // Each created table of the template is handled before the work item row is
                     // updated.
-                    this.gyr(current, wi.RcId, wi.WiId);
+                    this.FillWiTables(current, wi.RcId, wi.WiId);
                 }
             }
             BOTable owiTab = SubTable("ES_WorkItem");
@@ -566,7 +566,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 base.ThrowError(owiTab.ErrInfo);
             }
-            this.gyp(wi.RcId, wi.WiId);
+            this.FillLastRc(wi.RcId, wi.WiId);
 
             DBHelper.LogAction(m_oDba, m_oConnState, GetErrMsg(35535), GetErrMsg(35536, new string[] { wiId }), "", "", wiId, CESEnum_LogType.UserOperation);
 

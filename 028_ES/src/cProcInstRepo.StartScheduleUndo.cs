@@ -758,7 +758,7 @@ public partial class cProcInstRepo : BOSet1
                 // state recomputed and is recorded in pFinExecRcs.
                 if (bo1.WiType == CESEnum_wiType.ParallelWi && bo1.RcId != bo.RcId)
                 {
-                    gyn(bo1.RtId, bo1.RcId, "");
+                    DeleteCaseData(bo1.RtId, bo1.RcId, "");
                     gxe.sd(bo1.RcId);
                     Pubfunc.f_appItemToList(bo1.RcId, ref pFinExecRcs, ",");
                 }
@@ -802,7 +802,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 ThrowError(gxd.ErrInfo);
             }
-            gym(bo.RtId, bo.WiId);
+            DeleteWiData(bo.RtId, bo.WiId);
             if (!string.IsNullOrEmpty(realBackWis))
             {
                 realInWis = realBackWis.Split(',');
@@ -825,8 +825,8 @@ public partial class cProcInstRepo : BOSet1
             }
             if (bo.First > 0)
             {
-                gym(bo.RtId, bo.WiId);
-                gyn(bo.RtId, bo.RcId, "");
+                DeleteWiData(bo.RtId, bo.WiId);
+                DeleteCaseData(bo.RtId, bo.RcId, "");
                 gxe.sd(bo.RcId);
                 Pubfunc.f_appItemToList(bo.RcId, ref pFinExecRcs, ",");
             }
@@ -939,7 +939,7 @@ public partial class cProcInstRepo : BOSet1
                 // recalculated.
                 if (backWi.WiType == CESEnum_wiType.ParallelWi && backWi.RcId != pWorkItem.RcId)
                 {
-                    gyn(backWi.RtId, backWi.RcId, "");
+                    DeleteCaseData(backWi.RtId, backWi.RcId, "");
                     // 并行流的矩阵节点需要重新计算状态
                     gxe.sd(backWi.RcId);
                     Pubfunc.f_appItemToList(backWi.RcId, ref pFinExecRcs, ",");
@@ -950,8 +950,8 @@ public partial class cProcInstRepo : BOSet1
             // 把要删除的节点从引用表中删除
 
             gxd.deleteUnusedVCharRoutItem(pWorkItem.PiId);
-            // The First value decides which cleanup applies: 0 takes the gyi/gyj/gym path, any
-            // other value takes the gyn/gyo path.
+            // The First value decides which cleanup applies: 0 takes the gyi/gyj/DeleteWiData path, any
+            // other value takes the DeleteCaseData/ClearTaskFields path.
             if (pWorkItem.First == 0)
             {
                 gyi(pWorkItem);
@@ -972,14 +972,14 @@ public partial class cProcInstRepo : BOSet1
                 }
             }
 
-            gyp(pWorkItem.RcId, pWorkItem.WiId);
+            FillLastRc(pWorkItem.RcId, pWorkItem.WiId);
 
             if (pWorkItem.First != 0)
             {
-                gyn(pWorkItem.RtId, "", pWorkItem.WiId);
+                DeleteCaseData(pWorkItem.RtId, "", pWorkItem.WiId);
 
                 // 更新关联矩阵
-                gyo(pWorkItem.RtId, pWorkItem.TId, pWorkItem.WiId);
+                ClearTaskFields(pWorkItem.RtId, pWorkItem.TId, pWorkItem.WiId);
             }
             else
             {
@@ -987,7 +987,7 @@ public partial class cProcInstRepo : BOSet1
                 gyj(pWorkItem);
 
                 // 删除workitem的历史记录
-                gym(pWorkItem.RtId, pWorkItem.WiId);
+                DeleteWiData(pWorkItem.RtId, pWorkItem.WiId);
             }
             // Single quotes in the id are doubled so it stays inside the SQL literal, and a null
             // PiId becomes an empty string. The update only touches rows whose State is not

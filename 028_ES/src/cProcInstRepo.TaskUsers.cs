@@ -39,7 +39,7 @@ public partial class cProcInstRepo : BOSet1
         // A terminal task creates no work item and returns "".
         if (cwt.TType == CESEnum_wfTaskType.TermTask)
         {
-            gza(piId, 1);
+            SetProcStateIfDone(piId, 1);
             return "";
         }
 

@@ -680,7 +680,7 @@ public partial class cProcInstRepo : BOSet1
     /// </summary>
     void _CopyFmt(string rtId, string rcId, string fromRcId = "", string sha = "")
     {
-        ESRtTables ts = gyk(rtId);
+        ESRtTables ts = GetTaskRtTables(rtId);
         string sql1 = "";
         string sql2 = "";
         CLDBCommon.cESParams bop1 = new CLDBCommon.cESParams();
