@@ -26,7 +26,7 @@ public partial class cESM : BaseDBOperator {
 		yq = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
-		List<cy> tRts = abm(sUnionId_, ym.afj, false);
+		List<cy> tRts = GetFldStds(sUnionId_, ym.afj, false);
 		//为每条报告添加联增数据
 		string sRcIdsCompare = rcIdsCompare;
 		string[] aRcIdsCompare = sRcIdsCompare.Split(',');
@@ -51,7 +51,7 @@ public partial class cESM : BaseDBOperator {
 			aeh(sCurRcid1, sUnionId_, sCurRcid, "", iId, "", tRts);
 
 			//提交联增操作
-			adx(sCurRcid1, sUnionId_, sCurRcid, ref oRs, false, "", 0, "", false, iId, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
+			SaveCase(sCurRcid1, sUnionId_, sCurRcid, ref oRs, false, "", 0, "", false, iId, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
 
 			// Report IDs re-saved by the merge accumulate in delRc_ across all iterations.
 			Pubfunc.f_appItemToList(oRs.ReSaveRcIds, ref delRc_, ",", false);

@@ -593,7 +593,7 @@ using CLDBCommon;
             bool copyRelation = false;
             bool copyData = false;
             //备份图片 ,备份关系，备份数据
-            adw(ref copyPic, ref copyRelation, ref copyData, true);
+            FindPicLinkSpecialFlds(ref copyPic, ref copyRelation, ref copyData, true);
             Dictionary<string, string> fields = new Dictionary<string, string>();
             string typeId = "";
             if (copyPic || copyRelation)
@@ -619,7 +619,7 @@ using CLDBCommon;
             {
                 if (rt.Created)
                 {
-                    ady(rt, kk, rcId, false, firstWiId, false, wTasks, fields);
+                    SaveTabData(rt, kk, rcId, false, firstWiId, false, wTasks, fields);
                 }
             }
         }
@@ -671,7 +671,7 @@ using CLDBCommon;
                 InitLockAndHiddenInf(rtId, uId, tId, false);
                 yn.dgs();
                 yq = GetRtTables(rtId);
-                List<cy> flds = abm(rtId, ym.afj, true);
+                List<cy> flds = GetFldStds(rtId, ym.afj, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
                 // datas is a root of elements with Id and v attributes. The first v for each Id

@@ -174,7 +174,7 @@ public partial class cESM : BaseDBOperator
                             
                             try
                             {
-                                bool blOk = this.adx(sWiIds, sKey, sRcId, ref oSr, false, sWiId, iTId, sTName, false, iUserId,
+                                bool blOk = this.SaveCase(sWiIds, sKey, sRcId, ref oSr, false, sWiId, iTId, sTName, false, iUserId,
                                                     "", false, false, false, false, false, "", sFileDownLoadPath, objActType);
 
                                 if (!blOk)
@@ -495,7 +495,7 @@ public partial class cESM : BaseDBOperator
     /// Loads case rcId (work item wiId) into the local tables under kk for a save made here as
     /// userId: its rows, pictures and links; the preset values autoCommitData
     /// (GetAutoCommitDataXml: Data Id=RtfId v=value) are written over its fields, and the standard
-    /// values of stdList (abm) filled in.
+    /// values of stdList (GetFldStds) filled in.
     /// </summary>
     private cRuleQrys GetRuleQuerys(string rtId, int wftId)
     {
@@ -569,7 +569,7 @@ public partial class cESM : BaseDBOperator
     private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null, bool isImport = false)
     {
         yq = GetRtTables(rtId);
-        adk(kk, rtId, rcId, wiId, isImport);
+        LoadCaseTables(kk, rtId, rcId, wiId, isImport);
         zj.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
         zj.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
         if (!string.IsNullOrEmpty(autoCommitData))
@@ -592,7 +592,7 @@ public partial class cESM : BaseDBOperator
         if (stdList != null && stdList.Count > 0)
         {
             string xml = "";
-            abl(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
+            FillAutoIdsAndSysVars(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
         }
     }
 

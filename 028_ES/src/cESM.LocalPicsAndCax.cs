@@ -168,7 +168,7 @@ using Newtonsoft.Json;
                     // not outlive its data.
                     recNo = rsOfPara.get_fieldsInt("rn", 0);
                     colNo = rsOfPara.get_fieldsInt("cn", 0);
-                    acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
+                    AdjustRowCol(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -217,7 +217,7 @@ using Newtonsoft.Json;
                 barCodeInfo = "";
                 recNo = rsOfPara.get_fieldsInt("rn", 0);
                 colNo = rsOfPara.get_fieldsInt("cn", 0);
-                acv(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
+                AdjustRowCol(styleOfTab, fieldOfRtFld, recNo, colNo, ref rn, ref cn);
 
                 //delete from pic table before update or insert
                 tab.ClearFilter();
@@ -277,7 +277,7 @@ using Newtonsoft.Json;
         /// <summary>
         /// Records one existing picture file for field rtfId on every row of table rttId in case
         /// kk. The field gets fileName, and case_pic gets an entry at the cell given by
-        /// acv. Exceptions are reported through SetErr and a false result.
+        /// AdjustRowCol. Exceptions are reported through SetErr and a false result.
         /// </summary>
         public bool InsertPicToLocalDB(String kk, String rtId, int rttId, int rtfId,
             String fileName, String path, int w = 102, int h = 126)
@@ -335,7 +335,7 @@ using Newtonsoft.Json;
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
 
-                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
+                    AdjustRowCol(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     //delete from pic table before update or insert
                     tab.ClearFilter();
@@ -430,7 +430,7 @@ using Newtonsoft.Json;
                 {
                     recNo = rs.get_fieldsInt("rn", 0);
                     colNo = rs.get_fieldsInt("cn", 0);
-                    acv(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
+                    AdjustRowCol(rt.Style, rtf, recNo, colNo, ref rn, ref cn);
 
                     tab.ClearFilter();
                     tab.SetFilter("kk", kk);

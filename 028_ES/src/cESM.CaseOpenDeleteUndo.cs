@@ -889,7 +889,7 @@ using CLDBCommon;
                     // starts.
                     if (enableShareDoc || rch.Opened == false || (rch.Opened == true && ked == true))
                     {
-                        if (!adp(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
+                        if (!CheckOutOne(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
                     }
                 }
                 this.BeginTrans(ref fa);
@@ -942,11 +942,11 @@ using CLDBCommon;
 
                 // The work item id is recorded for the download only when temp-saved data was
                 // found.
-                adk(ki, kh, rcId, ked2 ? wiId : "", false, false);
+                LoadCaseTables(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
                 if (!readOnly && !string.IsNullOrEmpty(ym.afj))
                 {
-                    abk(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    FillAutoValuesAndDicts(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
                 abp(result.rtId, result.kk);
 
