@@ -88,20 +88,21 @@ public class modCustomSetting
             if (xmlElement1 == null)
             {
                 XmlElement newChild = xmlElement;
-                // The leading slash makes the first segment empty, so "/root/Product" yields "",
-                // "root" and "Product".
+                // Empty segments are dropped, so "/root/Product" yields "root" and "Product";
+                // the first segment names root itself and is skipped.
                 string[] strArray = nodePath.Split(new char[1]
                 {
           '/'
-                });
-                int index1 = 0;
+                }, StringSplitOptions.RemoveEmptyEntries);
+                int index1 = 1;
                 while (index1 < strArray.Length)
                 {
-                    // Starting at an empty segment, this walk does not descend; the loop below
-                    // then creates the remaining segments as children of root.
+                    // The walk descends through existing segments; the loop below then creates
+                    // the remaining segments under the last one found.
                     xmlElement1 = (XmlElement)newChild.SelectSingleNode(strArray[index1]);
                     if (xmlElement1 == null)
                         break;
+                    newChild = xmlElement1;
                     checked { ++index1; }
                 }
                 for (int index2 = index1; index2 < strArray.Length; index2 = checked(index2 + 1))
