@@ -168,9 +168,9 @@ public class modFileSystem
     [MethodImpl(MethodImplOptions.NoInlining)]
     private static bool RegisterFile(string FileName)
     {
-        // Reports success whatever the command does, so the re-register and register-failure
+        // Reports success whatever the registration does, so the re-register and register-failure
         // branches in UpgFile are decided by this constant true.
-        modCmd.runCmd1("DllRegisterServer \"" + FileName + "\"", true);
+        SelfRegDll(FileName);
         return true;
     }
 
@@ -226,7 +226,7 @@ public class modFileSystem
     [MethodImpl(MethodImplOptions.NoInlining)]
     private static bool UnregisterFile(string FileName)
     {
-        modCmd.runCmd1("DllUnregisterServer \"" + FileName + "\"", true);
+        InvokeDllFunction(FileName, "DllUnregisterServer", typeof(UnregisterServerDelegate));
         return true;
     }
 
