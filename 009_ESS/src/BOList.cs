@@ -36,15 +36,14 @@ public abstract class BOList<T> : List<T>
         {
             throw new ESProgException(string.Format("KeyInUse", key));
         }
-        base.Add(item);
-        // After base.Add the new item sits at Count - 1.
-        keyIndexDict.Add(key, Count - 1);
-
         // An id of 0 means the item has no id and is never put in the id map.
         if (id != 0)
         {
             idKeyDict.Add(id, key);
         }
+        base.Add(item);
+        // After base.Add the new item sits at Count - 1.
+        keyIndexDict.Add(key, Count - 1);
     }
 
     /// <summary>
@@ -269,6 +268,14 @@ public abstract class BOList<T> : List<T>
             return;
         }
 
+        if (keyIndexDict.ContainsKey(key))
+        {
+            throw new ESProgException(string.Format("KeyInUse", key));
+        }
+        if (id != 0)
+        {
+            idKeyDict.Add(id, key);
+        }
         // A negative index is treated as the front of the list.
         if (index < 0) index = 0;
         // fix the post record key index
@@ -289,9 +296,5 @@ public abstract class BOList<T> : List<T>
         base.Insert(index, item);
         // add in the new item key index
         keyIndexDict.Add(key, index);
-        if (id != 0)
-        {
-            idKeyDict.Add(id, key);
-        }
     }
 }

@@ -25,15 +25,15 @@ namespace ES.Kernel
             {
                throw new ESProgException(string.Format("The key {0} already exists in set", key));
             }
-            base.Add(item);
-            // The new entry sits at the end, so its position is Count - 1, for example 3 after a
-            // fourth item.
-            m_dict.Add(key, Count - 1);
             // An id of zero means no id, so it is never mapped.
             if (id != 0)
             {
                 m_dictNoKey2Id.Add(id, key);
             }
+            base.Add(item);
+            // The new entry sits at the end, so its position is Count - 1, for example 3 after a
+            // fourth item.
+            m_dict.Add(key, Count - 1);
         }
 
         /// <summary>
@@ -190,6 +190,14 @@ namespace ES.Kernel
                 return; 
             }
 
+            if (m_dict.ContainsKey(key))
+            {
+               throw new ESProgException(string.Format("The key {0} already exists in set", key));
+            }
+            if (id != 0)
+            {
+                m_dictNoKey2Id.Add(id, key);
+            }
             if(index < 0)
             {
                 index = 0;
@@ -209,10 +217,6 @@ namespace ES.Kernel
 
             base.Insert(index, item);
             m_dict.Add(key, index);
-            if (id != 0)
-            {
-                m_dictNoKey2Id.Add(id, key);
-            }
         }
     }
 }
