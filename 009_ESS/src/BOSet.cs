@@ -165,7 +165,7 @@ public abstract class BOSet : BaseDBOperator
         logTable.AddField("sesId", ESDataTypes.Tlong, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("lastTime", ESDataTypes.Tdatetime, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("userId", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
-        logTable.AddField("userLogin", ESDataTypes.Tlong, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
+        logTable.AddField("userLogin", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("userName", ESDataTypes.Tstring, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("computerName", ESDataTypes.Tstring, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("ip", ESDataTypes.Tstring, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
@@ -175,8 +175,8 @@ public abstract class BOSet : BaseDBOperator
         logTable.AddField("appNo", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("opTime", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("logType", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
-        logTable.AddField("funcName", ESDataTypes.Tlong, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
-        logTable.AddField("opDesc", ESDataTypes.Tlong, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
+        logTable.AddField("funcName", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
+        logTable.AddField("opDesc", ESDataTypes.Tstring, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("rtId", ESDataTypes.Tstring, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("rcId", ESDataTypes.Tstring, "", "", 50, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
         logTable.AddField("wiId", ESDataTypes.Tint, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true);
@@ -619,7 +619,7 @@ public abstract class BOSet : BaseDBOperator
         // 子表未填主表疏链，也是修改相应的值
         foreach (FkInfo fk in fkList)
         {
-            if (subTables.ContainsKey(fk.SubTableName))
+            if (subTables.ContainsKey(fk.SubTableName) && (string.IsNullOrEmpty(fk.FatherTable) || fk.FatherTable == mainTable.TableName))
             {
                 for (int ii = 0; ii < fk.PkFlds.Count; ii++)
                 {
@@ -946,7 +946,8 @@ public abstract class BOSet : BaseDBOperator
 
             if (exec)
             {
-                m_oDba.ExecQueryBatch();
+                if (!m_oDba.ExecQueryBatch())
+                    throw new ESDBException(m_oDba.errDescription);
                 oRs = m_oDba.get_rsListItem(0);
                 for (int i = 0; i < m_oDba.rsListLengh; i++)
                 {
@@ -1187,6 +1188,12 @@ public abstract class BOSet : BaseDBOperator
                         if (string.IsNullOrEmpty(descflds1)) // 如果没有_相关列则显示一般字段
                             descflds1 = bo.FldNames(EnumFldPrefix.tableName, false, false, true, false, "", true); // 显示一般列
                     }
+                    else
+                    {
+                        descflds1 = "";
+                        foreach (string fkFld in fk.FkFlds)
+                            Pubfunc.f_appItemToList(fk.SubTableName + "." + fkFld, ref descflds1, ",");
+                    }
                     dsflds = descflds1.Split(FldSeparator);
                     descflds2 = "";
                     for (int n = 0; n < dsflds.Length; n++)
@@ -1194,7 +1201,7 @@ public abstract class BOSet : BaseDBOperator
                         // Any "table." prefix is cut off before the names are joined with "_" and
                         // passed to RecAbstract.
                         datapos = dsflds[n].IndexOf(".");
-                        Pubfunc.f_appItemToList(datapos >= 0 ? dsflds[n].Substring(datapos + 4) : dsflds[n], ref descflds2, "_");
+                        Pubfunc.f_appItemToList(datapos >= 0 ? dsflds[n].Substring(datapos + 1) : dsflds[n], ref descflds2, "_");
                     }
 
                     // The main where is joined to this key's chain, so only child rows of the
