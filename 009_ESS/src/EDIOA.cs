@@ -43,7 +43,7 @@ public class ESSysLogRepo : BOSet
 
         AddFldInMain("sys_id", CLDBCommon.ESDataTypes.String, GetDisplayName(
              Enum_DispName.ES_HomeInfo_Id), "", 20, true, CESEnum_SysId.none, false, "", "");
-        AddFldInMain("sys_id_name", CLDBCommon.ESDataTypes.DateTime, GetDisplayName(Enum_DispName.
+        AddFldInMain("sys_id_name", CLDBCommon.ESDataTypes.String, GetDisplayName(Enum_DispName.
             ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", "");
         AddFldInMain("log_id", CLDBCommon.ESDataTypes.String, GetDisplayName(Enum_DispName.
             ES_HomeInfo_Id), "", 50, false, CESEnum_SysId.none, false, "", "");
@@ -197,8 +197,8 @@ public class ESSysLogRepo : BOSet
             if (saveBackUp)
             {
                 // SaveSysLog opens its own BeginTrans/EndTrans while this transaction is active.
-                // Its boolean result is ignored here, so a failed backup does not stop the delete.
-                SaveSysLog(bkFilePath);
+                // A failed backup stops the clear before any row is deleted.
+                if (!SaveSysLog(bkFilePath)) return false;
             }
             // The delete runs after ClearValuesAndFilter with no filter set, so it targets every
             // row in the log table.

@@ -231,8 +231,12 @@ namespace ES.Business
                 if (saveBackUp)
                 {
                     // The backup is written inside this same transaction, before the delete, so
-                    // the file holds the rows that are about to be removed.
-                    SaveSysLog(bkFilePath);
+                    // the file holds the rows that are about to be removed; a failed backup stops
+                    // the clear.
+                    if (!SaveSysLog(bkFilePath))
+                    {
+                        return false;
+                    }
                 }
                 // The delete runs with true, which removes every log row. The table is then left
                 // with only the clear entry written below.
