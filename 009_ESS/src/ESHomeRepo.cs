@@ -495,7 +495,7 @@ public class ESHomeRepo : BOSet
                 // fixed id 1 used for this record.
                 vTab1.SetFldValue("Id", Common_Fun_DB.iESCompanyInfoId, (object)Common_Fun_DB.iESCompanyInfoId);
                 vTab1.SetFldValue("Name", x.CompanyName);
-                vTab1.SetFldValue("Name", x.CompanyName);
+                vTab1.SetFldValue("DBName", x.DBName);
                 // Every extra table joins the same database transaction, so all of these writes
                 // commit or roll back together.
                 vTab1.JoinTrans(m_oDba);
