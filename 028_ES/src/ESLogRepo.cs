@@ -374,7 +374,10 @@ public class ESLogRepo : BOSet
     {
         if (vSaveBackup && !string.IsNullOrEmpty(vBakFile))
         {
-            SaveLog(vBakFile);
+            if (!SaveLog(vBakFile))
+            {
+                return false;
+            }
         }
         
         ClearValuesAndFilter();
@@ -406,8 +409,8 @@ public class ESLogRepo : BOSet
                 int i = 0;
                 System.Text.StringBuilder sb = new System.Text.StringBuilder();
                 
-                // No page size is passed; only Text and Date columns are written, so numeric
-                // columns are dropped from the data rows while still named in the header.
+                // No page size is passed; every column is written, so the data rows match the
+                // header.
                 CLDBCommon.IESRecordset rst = GetAll(filter, ref rowRetCount);
                 
                 for (i = 0; i<= rst.fieldCount - 1; i++)
@@ -430,6 +433,10 @@ public class ESLogRepo : BOSet
                         {
                             sb.Append(((object)(rst.get_fields(rowCount))).ToString()
                                                       + "\t");
+                        }
+                        else
+                        {
+                            sb.Append(rst.get_fieldsText(rowCount, "") + "\t");
                         }
                     }
                     sw.WriteLine(sb.ToString());

@@ -212,8 +212,8 @@ namespace ESS
             }
             else if (filter.endDate > vDateTime)
             {
-                // With only an end date, the filter value is the day after the end date.
-                MainTable.SetFilter("OpTime", filter.endDate.AddDays(1), "OpTime");
+                // With only an end date, the range runs from the unset date through the end of the end date.
+                MainTable.SetFilter("OpTime", vDateTime, "OpTime", filter.endDate.AddDays(1).AddMilliseconds(-1));
             }
 
             //用户ID
@@ -314,14 +314,14 @@ namespace ESS
                 {
                     // Each line holds eight comma-separated values; commas inside values are not
                     // escaped.
-                    sValue = (rs.get_fields("ESLOG_ID") == null ? "" : rs.get_fields("ESLOG_ID").ToString()) + ",";
+                    sValue = (rs.get_fields("Id") == null ? "" : rs.get_fields("Id").ToString()) + ",";
                     sValue = sValue + rs.get_fieldsText("SessionId") + ",";
                     sValue = sValue + rs.get_fieldsText("UserId") + ",";
                     sValue = sValue + (rs.get_fields("OPTIME") == null ? "" : rs.get_fields("OPTIME").ToString()) + ",";
-                    sValue = sValue + rs.get_fieldsText("OpType") + ",";
+                    sValue = sValue + rs.get_fieldsText("LogType") + ",";
                     sValue = sValue + rs.get_fieldsText("OpDesc") + ",";
                     sValue = sValue + rs.get_fieldsText("RtName") + ",";
-                    sValue = sValue + rs.get_fieldsText("RcName");
+                    sValue = sValue + rs.get_fieldsText("RcId");
 
                     sw.WriteLine(sValue);
                     rs.MoveNext();
@@ -353,10 +353,13 @@ namespace ESS
         /// <returns></returns>
         public bool ClearLog(bool vSaveBackup = false, string vBakFile = "")
         {
-            // The backup result is not checked; the delete runs even when saving fails.
+            // When saving the backup fails, nothing is deleted.
             if (vSaveBackup && !string.IsNullOrEmpty(vBakFile))
             {
-                SaveLog(vBakFile);
+                if (!SaveLog(vBakFile))
+                {
+                    return false;
+                }
             }
 
             ClearValuesAndFilter();
@@ -396,8 +399,7 @@ namespace ESS
                     sb.Length = 0;
                     for (j = 0; j < rs.fieldCount; j++)
                     {
-                        // Only string and date-time fields are written, so data lines can have
-                        // fewer columns than the header.
+                        // Every field is written, so data lines match the header columns.
                         if (rs.get_fieldType(j) == ESDataTypes.ESDT_String)
                         {
                             sb.Append(rs.get_fieldsText(j, "") + ",");
@@ -406,6 +408,10 @@ namespace ESS
                         {
                             // A null date-time value throws here and the export returns false.
                             sb.Append(rs.get_fields(j).ToString() + ",");
+                        }
+                        else
+                        {
+                            sb.Append(rs.get_fieldsText(j, "") + ",");
                         }
                     }
 

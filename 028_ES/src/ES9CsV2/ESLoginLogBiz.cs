@@ -556,9 +556,7 @@ namespace ES9CsV2
                     sb.Length = 0;
                     for (j = 0; j < rs.fieldCount; j++)
                     {
-                        // Only string and timestamp columns are written. Columns of any other type
-                        // are left out of the row while the header still names them, so the data
-                        // can drift out of line with the header.
+                        // Every column is written, so the data stays in line with the header.
                         if (rs.get_fieldType(j) == ESDataTypes.ESTypeString)
                         {
                             sb.Append(rs.get_fieldsText(j, "") + "\t");
@@ -566,6 +564,10 @@ namespace ES9CsV2
                         else if(rs.get_fieldType(j)==ESDataTypes.ESTypeDBTimeStamp)
                         {
                             sb.Append(rs.get_fields(j).ToString() + "\t");
+                        }
+                        else
+                        {
+                            sb.Append(rs.get_fieldsText(j, "") + "\t");
                         }
                     }
                     sw.WriteLine(sb.ToString());
