@@ -302,7 +302,7 @@ public class ESSessionRepo : BOSet
                     tgt.SetFldValue("Computer", sessionTgt.GetFldValue<string>("Computer", i), i, false);
                     tgt.SetFldValue("Ip", sessionTgt.GetFldValue<string>("Ip", i), i, false);
                     tgt.SetFldValue("BeginTime", sessionTgt.GetFldValue<DateTime>("BeginTime", i), i, false);
-                    tgt.SetFldValue("LastActTime", sessionTgt.GetFldValue<int>("LastActTime", i), i, false);
+                    tgt.SetFldValue("LastActTime", sessionTgt.GetFldValue<DateTime>("LastActTime", i), i, false);
                     tgt.SetFldValue("User_ID", sessionTgt.GetFldValue<int>("User_ID", i), i, false);
                     tgt.SetFldValue("Agent_ID", sessionTgt.GetFldValue<int>("Agent_ID", i), i, false);
                 }
@@ -476,7 +476,7 @@ public class ESSessionRepo : BOSet
             // the first column. The query selects from system.dual, so it needs a database that
             // provides that table.
             cESParams prms = new cESParams();
-            string sql = "select GetSesIDGUID(?,?,?,?,?,?,?,?,?) as UserId from system.dual";
+            string sql = "select GetSesIDGUID(?,?,?,?,?,?,?,?) as UserId from system.dual";
             prms.SetText(0, "Computer", ses.Computer);
             prms.SetText(1, "Ip", ses.Ip);
             prms.SetText(2, "Db", ses.Db);
