@@ -1078,6 +1078,8 @@ public class ESSmsQ : BOSet
         {
             conSubTable.SetFilter("AppId", filter.AppId);
         }
+        // Failures are stored in the send archive as smwait; see Remove.
+        conSubTable.SetFilter("State", filter.State == CESEnum_SmState.smFail ? (int)CESEnum_SmState.smwait : (int)filter.State);
         if (!string.IsNullOrEmpty(filter.ReceiverNumber))
         {
             conSubTable.SetFilter("MobilePhone", filter.ReceiverNumber, CESEnum_CompareOperator.like, null);

@@ -1110,9 +1110,9 @@ public class ESSmsQ : BOSet
     {
         bool flag = false;
         BOTable smQSendTable = this.SubTable("ES_SmQSend_bak");
-        // The State filter is set before the Ids branch, so an id list only removes rows whose
-        // State equals filter.State as passed.
-        smQSendTable.SetFilter("State", (int)filter.State);
+        // The State filter is set before the Ids branch, so an id list only removes rows of that
+        // state. Failures are archived as smwait (see Remove), so smFail is translated.
+        smQSendTable.SetFilter("State", filter.State == CESEnum_SmState.smFail ? (int)CESEnum_SmState.smwait : (int)filter.State);
         if (!string.IsNullOrEmpty(filter.Ids))
         {
             smQSendTable.SetFilterIn("SmId", filter.Ids);
