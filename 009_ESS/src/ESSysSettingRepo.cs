@@ -567,8 +567,9 @@ public class ESSysSettingRepo: BOSet
             string ImgPath = MainTable.GetFldSource("LoginImage", 0).ToString();
             //先删除原有的自定义
             System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory + "JSCommon\\img\\CustomLoginNewsImg.jpg");
-            System.IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory + "ES_DATA\\LoginNewsTempDir\\",
-                AppDomain.CurrentDomain.BaseDirectory + "JSCommon\\img\\CustomLoginNewsImg.jpg");
+            if (!string.IsNullOrEmpty(ImgPath))
+                System.IO.File.Copy(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory + "ES_DATA\\LoginNewsTempDir\\", ImgPath),
+                    AppDomain.CurrentDomain.BaseDirectory + "JSCommon\\img\\CustomLoginNewsImg.jpg");
             cTpCustomSetting setting = new cTpCustomSetting()
             {
                 NewsUrl = MainTable.GetFldValue<string>("LoginNewsUrl", 0),
