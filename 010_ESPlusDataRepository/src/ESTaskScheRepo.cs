@@ -431,22 +431,31 @@ namespace ESPlus.DataRepository
                         ESInitDataTaskRepo task1 = new ESInitDataTaskRepo();
                         task1.Connect(m_oConnState, m_curSch.dbName, "");
                         ESInitDataTask task = task1.GetOne(m_curSch.taskId);
-                        if (m_webBook == null)
+                        if (task == null)
                         {
-                            m_webBook = new EsWeb.Utility.ESWebBook();
-                            m_webBook.conn(this.m_oConnState);
-                        }
-
-                        flg = m_webBook.InitData(m_curSch.dbName, 1, task.RtId, task.XmlData, m_curSch.appId, false);
-                        if (flg)
-                            msg = fName + "," + task.Name + ": succeeded.";
-                        else
-                        {
-                            msg = fName + "," + task.Name + ": error:(" + m_webBook.errNumber() + ")" + m_webBook.errDesc();
+                            msg = fName + " GetOne error:(" + task1.ErrNumber + ")" + task1.ErrDescription;
                             rslt = false;
                             m_err.SetError(msg);
                         }
-                        nextPtime = task.Schedule.GetNextTime(nextPtime);
+                        else
+                        {
+                            if (m_webBook == null)
+                            {
+                                m_webBook = new EsWeb.Utility.ESWebBook();
+                                m_webBook.conn(this.m_oConnState);
+                            }
+
+                            flg = m_webBook.InitData(m_curSch.dbName, 1, task.RtId, task.XmlData, m_curSch.appId, false);
+                            if (flg)
+                                msg = fName + "," + task.Name + ": succeeded.";
+                            else
+                            {
+                                msg = fName + "," + task.Name + ": error:(" + m_webBook.errNumber() + ")" + m_webBook.errDesc();
+                                rslt = false;
+                                m_err.SetError(msg);
+                            }
+                            nextPtime = task.Schedule.GetNextTime(nextPtime);
+                        }
                     }
                 }
 

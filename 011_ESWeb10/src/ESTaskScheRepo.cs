@@ -452,21 +452,30 @@ internal class ESTaskScheRepo : BaseDBOperator
                     ESInitDataTaskRepo repo = new ESInitDataTaskRepo();
                     repo.Connect(m_oConnState, m_oSche.m_sDB);
                     ESInitDataTask task = repo.GetOne(m_oSche.m_ltId);
-                    if (m_oESWb == null)
+                    if (task == null)
                     {
-                        m_oESWb = new EsWeb.Utility.ESWebBook();
-                        m_oESWb.conn(m_oConnState);//EsWeb.Utility.ESWebBook自己挑选Db
-                    }
-                    isSucceed = m_oESWb.InitData(m_oSche.m_sDB, 1, task.RtId, task.XmlData, m_oSche.m_lAppId, false);
-                    if (isSucceed) taskDesc = tmpLogAppName + "," + task.Name + ": succeeded.";
-                    else
-                    {
-                        taskDesc = tmpLogAppName + "," + task.Name + ": error:(" + m_oESWb.errNumber() + ")" + m_oESWb.errDesc();
+                        taskDesc = tmpLogAppName + " GetOne error:(" + repo.ErrNumber + ")" + repo.ErrDescription;
                         succeed = false;
                         m_err.SetError(taskDesc);
                     }
-                    //获得下一预约时间
-                    pt = task.Schedule.GetNextTime(pt);
+                    else
+                    {
+                        if (m_oESWb == null)
+                        {
+                            m_oESWb = new EsWeb.Utility.ESWebBook();
+                            m_oESWb.conn(m_oConnState);//EsWeb.Utility.ESWebBook自己挑选Db
+                        }
+                        isSucceed = m_oESWb.InitData(m_oSche.m_sDB, 1, task.RtId, task.XmlData, m_oSche.m_lAppId, false);
+                        if (isSucceed) taskDesc = tmpLogAppName + "," + task.Name + ": succeeded.";
+                        else
+                        {
+                            taskDesc = tmpLogAppName + "," + task.Name + ": error:(" + m_oESWb.errNumber() + ")" + m_oESWb.errDesc();
+                            succeed = false;
+                            m_err.SetError(taskDesc);
+                        }
+                        //获得下一预约时间
+                        pt = task.Schedule.GetNextTime(pt);
+                    }
                 }
             }
             #endregion

@@ -415,23 +415,32 @@ class TaskRunner: BaseDBOperator {
                             ESInitDataTaskRepo eSInitDataTaskRepo = new ESInitDataTaskRepo();
                             eSInitDataTaskRepo.Connect(m_oConnState, currentTask.DbName, "");
                             ESInitDataTask oOne = eSInitDataTaskRepo.GetOne(currentTask.TaskId);
-                            if (webBook == null)
+                            if (oOne == null)
                             {
-                                webBook = new ESWebBook();
-                                webBook.conn(m_oConnState);
-                            }
-                            succeeded = webBook.InitData(currentTask.DbName, 1, oOne.RtId, oOne.XmlData, currentTask.AppId, false);
-                            if (succeeded)
-                            {
-                                message = title + "," + ((ESAutoTask)oOne).Name + ": succeeded.";
-                            }
-                            else
-                            {
-                                message = $"{title},{((ESAutoTask)oOne).Name}: error:({webBook.errNumber()}){webBook.errDesc()}";
+                                message = $"{title} GetOne error:({((ESBaseObj)eSInitDataTaskRepo).ErrNumber}){((ESBaseObj)eSInitDataTaskRepo).ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
-                            nextTime = ((ESAutoTask)oOne).Schedule.GetNextTime(nextTime);
+                            else
+                            {
+                                if (webBook == null)
+                                {
+                                    webBook = new ESWebBook();
+                                    webBook.conn(m_oConnState);
+                                }
+                                succeeded = webBook.InitData(currentTask.DbName, 1, oOne.RtId, oOne.XmlData, currentTask.AppId, false);
+                                if (succeeded)
+                                {
+                                    message = title + "," + ((ESAutoTask)oOne).Name + ": succeeded.";
+                                }
+                                else
+                                {
+                                    message = $"{title},{((ESAutoTask)oOne).Name}: error:({webBook.errNumber()}){webBook.errDesc()}";
+                                    result = false;
+                                    m_err.SetError(message, CESEnum_ErrType.AG);
+                                }
+                                nextTime = ((ESAutoTask)oOne).Schedule.GetNextTime(nextTime);
+                            }
                         }
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.RDT)
