@@ -127,7 +127,7 @@ internal class ESTaskScheRepo : BaseDBOperator
                     else taskDesc = bkPlan.TaskName + ": succeeded.";
                 }
                 //获得下一预约时间
-                pt = bkPlan.Schedule.GetNextTime(pt);
+                if (bkPlan != null) pt = bkPlan.Schedule.GetNextTime(pt);
             }
             #endregion
             #region 执行本次发起任务
@@ -256,7 +256,7 @@ internal class ESTaskScheRepo : BaseDBOperator
                         }
                     }
                     //获得下一预约时间
-                    pt = plan.Schedule.GetNextTime(pt);
+                    if (plan != null) pt = plan.Schedule.GetNextTime(pt);
                 }
             }
             #endregion
@@ -536,7 +536,7 @@ internal class ESTaskScheRepo : BaseDBOperator
                     else taskDesc = bkPlan.TaskName + ": succeeded.";
                 }
                 //获得下一预约时间
-                pt = bkPlan.Schedule.GetNextTime(pt);
+                if (bkPlan != null) pt = bkPlan.Schedule.GetNextTime(pt);
             }
             #endregion
             //之后工作
