@@ -59,7 +59,11 @@ namespace EsWeb
 
         public string Roles { get; set; }
 
-        protected Models.ConnInfo thisConn { get; set; }
+        protected Models.ConnInfo thisConn
+        {
+            get { return HttpContext.Current.Items["AuthAttribute.thisConn"] as Models.ConnInfo; }
+            set { HttpContext.Current.Items["AuthAttribute.thisConn"] = value; }
+        }
 
         public void OnAuthorization(AuthorizationContext filterContext)
         {
@@ -227,7 +231,7 @@ namespace EsWeb
                 userId = 0;
             }
 
-            var uri = context.Request.AbsoluteUri();
+            var uri = context.Request.Url.AbsolutePath;
             if (uri.Contains("/TmpDesign/GetDataFlds"))
             {
                 return true;
@@ -264,7 +268,7 @@ namespace EsWeb
         {
             base.OnAuthorization(filterContext);
 
-            if (filterContext.GetHttpContext().Request.Url().Contains("api/MbFunc/Preview"))
+            if (filterContext.HttpContext.Request.Url.AbsolutePath.Contains("api/MbFunc/Preview"))
                 return;
 
             if (filterContext.ActionDescriptor.AllowAnonymous() ) return;
