@@ -46,16 +46,11 @@ namespace EsWeb
                         {
                             style.Add("used", i);
                             content = TransFormDouble(value, format);
-                            // A "[DBnum2]" tag is checked before "[DBnum1]", so when both exist,
-                            // section 2's tag wins over section 1's for any matching section.
-                            if (style.ContainsKey("num2"))
+                            // The matched section's own [DBnum] tag, if any, picks the Chinese
+                            // numeral style.
+                            if (style.ContainsKey("num" + i))
                             {
-                                result = TransFormChinese(content, style["num2"].ToString());
-                                return result;
-                            }
-                            else if (style.ContainsKey("num1"))
-                            {
-                                result = TransFormChinese(content, style["num1"].ToString());
+                                result = TransFormChinese(content, style["num" + i].ToString());
                                 return result;
                             }
                             else
@@ -145,7 +140,7 @@ namespace EsWeb
                     // With two sections, when the first has an explicit condition the second acts
                     // as both its alternative and the fallback. Otherwise the first section
                     // formats positives and zero, and the second formats negatives.
-                    if (style.ContainsKey("expression0"))
+                    if (Regex.IsMatch(format[0], @"\[(<=[0-9]+|>=[0-9]+|>[0-9]+|<[0-9]+|=[0-9]+)\]"))
                     {
                         AnalysisFormatValue(1, format[1], style);
                         AnalysisFormatValue(2, style["format1"].ToString(), style);
@@ -404,6 +399,12 @@ namespace EsWeb
                 else if (formatValue[i] == '"')
                 {
                     int end = formatValue.IndexOf('"', (i + 1));
+                    if (end == -1)
+                    {
+                        result += @"\";
+                        result += formatValue[i];
+                        continue;
+                    }
                     result += formatValue.Substring(i, end-i+1);
                     i = end;
                     continue;
@@ -541,10 +542,11 @@ namespace EsWeb
             result = result.Replace("ＯＯＯ", "Ｏ");
             result = result.Replace("ＯＯ", "Ｏ");
             result = result.Replace("Ｏ千", "Ｏ");
-            result = result.Replace("Ｏ万", "Ｏ");
+            result = result.Replace("Ｏ万", "万");
+            result = result.Replace("亿Ｏ万", "亿Ｏ");
             result = result.Replace("ＯＯＯ", "Ｏ");
             result = result.Replace("ＯＯ", "Ｏ");
-            if(result.Substring(result.Length - 1) == "Ｏ")
+            if(result.Length > 0 && result.Substring(result.Length - 1) == "Ｏ")
             {
                 result = result.Substring(0, result.Length - 1);
             }
@@ -623,10 +625,11 @@ namespace EsWeb
             result = result.Replace("零零零", "零");
             result = result.Replace("零零", "零");
             result = result.Replace("零仟", "零");
-            result = result.Replace("零万", "零");
+            result = result.Replace("零万", "万");
+            result = result.Replace("亿零万", "亿零");
             result = result.Replace("零零零", "零");
             result = result.Replace("零零", "零");
-            if (result.Substring(result.Length - 1) == "零")
+            if (result.Length > 0 && result.Substring(result.Length - 1) == "零")
             {
                 result = result.Substring(0, result.Length - 1);
             }
