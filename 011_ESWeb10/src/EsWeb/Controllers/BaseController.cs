@@ -94,11 +94,13 @@ namespace EsWeb.Controllers
         }
 
         protected string VisitorDB { get { return (Request.GetCookie("__VisitorDB") != null ? Request.GetCookie("__VisitorDB") : Util.GetSetting("App", "ESApp1")); } }
-        protected void ClrVisitorCache() { visitorCache.Clear(); }
+        protected void ClrVisitorCache() { lock (visitorCache) { visitorCache.Clear(); } }
         protected bool VisitorAuth(string rtIdOrQryId, bool fill = false)
         {
-            var cacheKey = rtIdOrQryId + (fill ? "_fill" : "");
-            if (!visitorCache.ContainsKey(cacheKey))
+            var cacheKey = st.db + ":" + rtIdOrQryId + (fill ? "_fill" : "");
+            Tuple<bool, int> entry;
+            lock (visitorCache) { visitorCache.TryGetValue(cacheKey, out entry); }
+            if (entry == null)
             {
                 MbFuncInfoRepository mbFuncInfoRepo = new MbFuncInfoRepository();
                 mbFuncInfoRepo.Connect(st);
@@ -115,15 +117,16 @@ namespace EsWeb.Controllers
                     }
                 }
                 if (!fill)
-                    visitorCache.Add(cacheKey, Tuple.Create(funcInfo.Visitor, 0));
+                    entry = Tuple.Create(funcInfo.Visitor, 0);
                 if (fill)
-                    visitorCache.Add(cacheKey, Tuple.Create(funcInfo.IsOuterLink, funcInfo.LinkUserId));
+                    entry = Tuple.Create(funcInfo.IsOuterLink, funcInfo.LinkUserId);
+                lock (visitorCache) { visitorCache[cacheKey] = entry; }
             }
-            if (fill && visitorCache[cacheKey].Item1)
+            if (fill && entry.Item1)
             {
-                thisConn.m_stateForEsCore3.loginInfo.userId = visitorCache[cacheKey].Item2;
+                thisConn.m_stateForEsCore3.loginInfo.userId = entry.Item2;
             }
-            return visitorCache[cacheKey].Item1;
+            return entry.Item1;
         }
 
         protected override void OnActionExecuting(ActionExecutingContext filterContext)
@@ -142,7 +145,10 @@ namespace EsWeb.Controllers
                 }
                 bool isvisitorMode = false;
 
-                if (!visitorCache.ContainsKey("_"))
+                var settingKey = st.db + "|_";
+                Tuple<bool, int> setting;
+                lock (visitorCache) { visitorCache.TryGetValue(settingKey, out setting); }
+                if (setting == null)
                 {
                     var mbSettingRepo = new MbSettingRepository();
                     mbSettingRepo.Connect(st);
@@ -152,15 +158,15 @@ namespace EsWeb.Controllers
                         isvisitorMode = mbsetting.Visitor;
                         lock (visitorCache)
                         {
-                            if (!visitorCache.ContainsKey("_"))
-                                visitorCache.Add("_", Tuple.Create(isvisitorMode, 0));
+                            if (!visitorCache.ContainsKey(settingKey))
+                                visitorCache.Add(settingKey, Tuple.Create(isvisitorMode, 0));
                         }
 
                     }
                 }
                 else
                 {
-                    isvisitorMode = visitorCache["_"].Item1;
+                    isvisitorMode = setting.Item1;
                 }
                 var actionName = filterContext.ActionDescriptor.ActionName;
                 if (!isvisitorMode && !actionName.Equals("Valid", StringComparison.CurrentCultureIgnoreCase))
