@@ -434,7 +434,7 @@ namespace EsWeb.Controllers
             bo.ClassId = parent;
             bo.Description = ConvertHelper.ToHtmlDecode(desc);
             bo.Remark = remark;
-            bo.AuthDesigners = UserId.ToString();
+            if (id == 0 || string.IsNullOrEmpty(bo.AuthDesigners)) bo.AuthDesigners = UserId.ToString();
             var m = new cESM();
             m.Connect(st);
             if (!m.SaveView(ref bo))
