@@ -371,7 +371,7 @@ namespace MiviBex.BLL
 
                     field.RealName = natabF.columnName;
                     field.InnerType = natabF.mapType;
-                    field.NotNull = natabF.nullable;
+                    field.NotNull = !natabF.nullable;
                     field.BaseType = natabF.baseType;
                     field.PicType = "";
                     field.DataType = "";

@@ -131,7 +131,7 @@ namespace EsWeb.Controllers
                 if ( fld.DispName != f.Name) { tbl.Fields.Remove(f); f.Name = fld.DispName; tbl.Fields.Add(f); }
                 f.RealName = fld.ColumnName;
                 f.InnerType = fld.MapType;
-                f.NotNull = fld.Nullable ;
+                f.NotNull = !fld.Nullable ;
                 f.BaseType = fld.BaseType;
                 f.PicType = fld.FldPicType;
                 // Text columns keep their length only up to 32767. Longer ones keep the old
@@ -237,7 +237,7 @@ namespace EsWeb.Controllers
                     if (fld.DispName != f.Name) { dtbl.Fields.Remove(f); f.Name = fld.DispName; dtbl.Fields.Add(f); }
                     f.RealName = fld.ColumnName;
                     f.InnerType = fld.MapType;
-                    f.NotNull = fld.Nullable;
+                    f.NotNull = !fld.Nullable;
                     f.BaseType = fld.BaseType;
                     f.PicType = fld.FldPicType;
                     if (f.BaseType == CESEnum_BaseType.esBaseTypeString)
