@@ -173,6 +173,7 @@ namespace EsWeb.Controllers
             rep.Connect(st);
             cESMap obj = (id != 0) ? rep.GetOne(id, false) : new cESMap();
             if (obj == null) EchoError(rep);
+            if (id != 0 && !HasDgnAuth(obj.BaseObj)) EchoError(-3, "");
 
             obj.MapSpec = map.ToXml();
 
