@@ -116,10 +116,9 @@ namespace EsWeb.Controllers
 			}
 			foreach (var it in data)
 			{
-				// Rows are attached under a root only when the lower-cased StdType equals that
-				// root's Type. The roots built above all have Type "ROOT", so this lookup matches
-				// none of them and every row takes the continue branch.
-				var subItem = item.Children.Where(p => p.Type == it.StdType.ToString().ToLower()).FirstOrDefault();
+				// Rows are attached under the root of their StdType; rows of a type with no root
+				// take the continue branch.
+				var subItem = item.Children.Where(p => Equals(p.Data, it.StdType)).FirstOrDefault();
 				if (subItem == null)
 				{
 					continue;
