@@ -86,7 +86,7 @@ namespace EsWeb.Controllers
                     foldersRet.Add(item.FolderId.ToString(), item, item.FolderId);
                     if (item.FolderLevel != 1)
                     {
-                        tmpParentId = int.Parse(item.ParentPathId.Split(split)[1]);
+                        tmpParentId = int.Parse(item.ParentPathId.Trim(split).Split(split).Last());
                         if (!foldersRet.ContainsId(tmpParentId))
                         {
                             var pathIds = item.PathId.Substring(1, item.PathId.Length - 2).Split(split);
@@ -1049,7 +1049,10 @@ namespace EsWeb.Controllers
                 {
                     return Api(-1, mRm.GetString("R84061"));
                 }
-                repo.CheckIn(doc, doc.LocalPath, kc1, mark1);
+                if (!repo.CheckIn(doc, doc.LocalPath, kc1, mark1))
+                {
+                    return Api(-1, repo.ErrDescription);
+                }
             }
             return Api();
         }
@@ -1277,6 +1280,9 @@ namespace EsWeb.Controllers
                         fRepo.GetUseAuth(ref auth, thisConn.m_stateForEsCore3.loginInfo.userId, doc.FolderId);
                         mapFolderUseAuth.Add(doc.FolderId, auth);
                     }
+                    var srcAuth = mapFolderUseAuth[doc.FolderId];
+                    if (!GetDocAuth(doc, srcAuth.c, srcAuth.u, srcAuth.d, srcAuth.m, srcAuth.saveAs).CanMove)
+                        return Api(-1, mRm.GetString("R84061"));
                     docs.Add(doc);
 
                 }
