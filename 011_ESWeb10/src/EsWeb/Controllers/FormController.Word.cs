@@ -227,9 +227,19 @@ namespace EsWeb.Controllers
                 // The cache entry is reset to 0 again inside the thread before the export starts,
                 // so a reader sees the in-progress state until ExportWordByRc stores the file
                 // under the same token.
-                Util.SaveFile(Cache, null, "", "", tk, 0);
-                this.ExportWordByRc(rtId, rcIds, tk);
-                wait.Set();
+                try
+                {
+                    Util.SaveFile(Cache, null, "", "", tk, 0);
+                    this.ExportWordByRc(rtId, rcIds, tk);
+                }
+                catch (Exception ex)
+                {
+                    Util.SaveFile(Cache, null, "", "", tk, -1, "", ex.Message);
+                }
+                finally
+                {
+                    wait.Set();
+                }
             };
 
             //先置为0
@@ -466,8 +476,8 @@ namespace EsWeb.Controllers
             {
                 // Picture values have the form "P" followed by digits, e.g. "P102"; these are
                 // collected so all pictures are fetched in one call. A field name missing from kvs
-                // throws here.
-                var fs = (from f in t.Fields where kvs[f.Name] != null && Regex.IsMatch(kvs[f.Name], "^P\\d+$") select f);
+                // is skipped here.
+                var fs = (from f in t.Fields where kvs.ContainsKey(f.Name) && kvs[f.Name] != null && Regex.IsMatch(kvs[f.Name], "^P\\d+$") select f);
                 foreach (var f in fs)
                 {
                     if (kvs[f.Name] != null && Regex.IsMatch(kvs[f.Name], "^P\\d+$"))
@@ -500,8 +510,8 @@ namespace EsWeb.Controllers
                     Dictionary<string, object> f2Data = data[key];
 
                     // A field already filled by a rule keeps its rule data; input values only fill
-                    // fields still absent.
-                    if (!f2Data.ContainsKey(f.Name))
+                    // fields still absent that were sent.
+                    if (!f2Data.ContainsKey(f.Name) && kvs.ContainsKey(f.Name))
                     {
                         System.Collections.ArrayList col = new System.Collections.ArrayList();
                         WordData wd = new WordData();
