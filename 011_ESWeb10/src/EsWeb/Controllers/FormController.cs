@@ -431,7 +431,7 @@ namespace EsWeb.Controllers
             var paras = sPara.Split(new char[] { '|' });
             // A second field equal to "1" means the login name is appended as the value. For
             // example, "user|1" becomes "user=<login>".
-            if (paras[1] == "1")
+            if (paras.Length > 1 && paras[1] == "1")
                 sPara = sPara.Replace("|1", "=" + loginName);
 
             // Chooses the separator from the link itself. A path without "?" gets "?", a path
