@@ -198,7 +198,7 @@ namespace EsWeb.Controllers
 			{
 				id = t.ObjId, 
 				name = t.ObjName, 
-				type = cBOs.Find((cBO m) => m.ObjId == t.ObjId).ObjType, 
+				type = (cBOs == null || cBOs.Find((cBO m) => m.ObjId == t.ObjId) == null) ? (CESEnum_objType?)null : cBOs.Find((cBO m) => m.ObjId == t.ObjId).ObjType, 
 				start = t.IsStart, 
 				fltId = t.FilterFldId, 
 				fltName = t.FilterFldName
