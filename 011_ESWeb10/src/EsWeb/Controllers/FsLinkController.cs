@@ -74,7 +74,7 @@ namespace EsWeb.Controllers
             if (uid == "" && code == "")
             {
                 Response.ContentType = "application/x-www-form-urlencoded";
-                return Redirect(_OAuthUrl());
+                return Redirect(_OAuthUrl(appId));
             }
 
             string host = "";
@@ -148,6 +148,13 @@ namespace EsWeb.Controllers
             if (uid == "" && code != "")
             {
                 string errMsg = "";
+                HttpCookie stateCookie = Request.Cookies["FsOAuthState"];
+                string state = Request.QueryString["state"];
+                if (stateCookie == null || string.IsNullOrEmpty(state) || stateCookie.Value != state)
+                {
+                    return "";
+                }
+
                 IFsHelper helper = StateManager.GetFsHelperByAppId(FsAppId, ref errMsg);
                 if (helper == null)
                 {
@@ -207,11 +214,17 @@ namespace EsWeb.Controllers
             return loginRet;
         }
 
-        private string _OAuthUrl()
+        private string _OAuthUrl(string appId)
         {
+            if (string.IsNullOrEmpty(appId) || !StateManager.AllFsApps.ContainsKey(appId))
+            {
+                appId = StateManager.AllFsApps.FirstItem().FsAppId;
+            }
+            string state = Pubfunc.RandomString(10);
+            Response.Cookies.Add(new HttpCookie("FsOAuthState", state) { HttpOnly = true });
             string url = string.Format(
                "https://accounts.feishu.cn/open-apis/authen/v1/authorize?client_id={0}&response_type=code&redirect_uri={1}&state={2}",
-               StateManager.AllFsApps.FirstItem().FsAppId, HttpUtility.UrlEncode(_GetRedirectUrl(), Encoding.UTF8), Pubfunc.RandomString(10));
+               appId, HttpUtility.UrlEncode(_GetRedirectUrl(), Encoding.UTF8), state);
             StateManager.log.log(url);
             return url;
         }
