@@ -26,6 +26,7 @@ namespace EsWeb.Controllers
     [Auth]
     public class ImController : BaseApiController
     {
+        private static readonly object ImMsgLock = new object();
         public ApiResult GetIm()
         {
             var sysSetRepo = new ESSysSettingRepo();
@@ -79,9 +80,16 @@ namespace EsWeb.Controllers
 
             if (info != null)
             {
-                Cache.Remove<Dictionary<DateTime, dynamic>>("ImMsg");
+                lock (ImMsgLock)
+                {
+                    info = Cache.Get<Dictionary<DateTime, dynamic>>("ImMsg");
+                    Cache.Remove<Dictionary<DateTime, dynamic>>("ImMsg");
+                }
 
-                return Api(info);
+                if (info != null)
+                {
+                    return Api(info);
+                }
 
             }
             return Api();
@@ -120,16 +128,24 @@ namespace EsWeb.Controllers
             }
             if (Util.GetSetting("WebSocketType", "0") == "2")
             {
-                Dictionary<DateTime, object> info =
-                    Cache.Get<Dictionary<DateTime, object>>("ImMsg");
-                if (info == null)
+                lock (ImMsgLock)
                 {
-                    info = new Dictionary<DateTime, object>();
+                    Dictionary<DateTime, object> info =
+                        Cache.Get<Dictionary<DateTime, object>>("ImMsg");
+                    if (info == null)
+                    {
+                        info = new Dictionary<DateTime, object>();
+                    }
+
+                    DateTime msgKey = DateTime.Now;
+                    while (info.ContainsKey(msgKey))
+                    {
+                        msgKey = msgKey.AddTicks(1);
+                    }
+                    info.Add(msgKey, umsg);
+
+                    Cache.Set<Dictionary<DateTime, object>>("ImMsg", info);
                 }
-
-                info.Add(DateTime.Now, umsg);
-
-                Cache.Set<Dictionary<DateTime, object>>("ImMsg", info);
             }
             else if (Util.GetSetting("WebSocketType", "0") == "1")
             {
