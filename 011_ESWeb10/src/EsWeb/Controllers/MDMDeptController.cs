@@ -394,7 +394,6 @@ namespace EsWeb.Controllers
         }
 
         [HttpGet]
-        [AllowAnonymous]
         public string TestPost()
         {
             return Call("http://localhost:8080/api/MDMDept/add", MakeInputJson(), "POST");
