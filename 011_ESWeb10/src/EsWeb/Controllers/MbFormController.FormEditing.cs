@@ -189,7 +189,7 @@ namespace EsWeb.Controllers
                 : fi.IconProp.ToJsonObj<IconProp>();
 
             MakeWaterMarkingWrapper(fi);
-            if (op != (int)WiOp.View && !string.IsNullOrEmpty(wiId))
+            if (op != (int)WiOp.View && !string.IsNullOrEmpty(wiId) && !Response.Cookies.AllKeys.Contains("wiid"))
             {
                 Response.Cookies.Add(new HttpCookie("wiid", wiId));
             }
