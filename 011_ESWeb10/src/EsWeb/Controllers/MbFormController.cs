@@ -445,6 +445,10 @@ namespace EsWeb.Controllers
             }
 
             //规则列表
+            if (mbFuncInfo == null)
+            {
+                return Api(-1, Util.GetString(mRm, "R83186", "连接不存在"));
+            }
             ESRtTableRepo rep3 = new ESRtTableRepo();
             rep3.Connect(st, "", "");
             ESRtTables esRtTables = rep3.GetAll_Local(mbFuncInfo.LinkId, DBHelper.CreateDba2Local(Util.localDbKey(st), ""), CESEnum_TabStyle.byCol, false, false, false);
