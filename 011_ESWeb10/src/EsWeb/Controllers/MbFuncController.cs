@@ -244,15 +244,22 @@ namespace EsWeb.Controllers
                         IconProp = iconProp,
                         LinkName = bo.Name
                     };
-                    if (!string.IsNullOrWhiteSpace(funcInfo.Icon))
+                    if (!string.IsNullOrWhiteSpace(funcInfo.Icon) && string.IsNullOrEmpty(System.IO.Path.GetExtension(funcInfo.Icon)))
                     {
                         // A logo path without an extension is renamed on disk to ".png" once;
                         // later calls find the file and only append the extension.
-                        if (!System.IO.File.Exists(funcInfo.Icon + ".png"))
+                        if (!System.IO.File.Exists(funcInfo.Icon + ".png") && System.IO.File.Exists(funcInfo.Icon))
                         {
-                            System.IO.File.Move(funcInfo.Icon, funcInfo.Icon + ".png");
+                            try
+                            {
+                                System.IO.File.Move(funcInfo.Icon, funcInfo.Icon + ".png");
+                            }
+                            catch (System.IO.IOException) { }
                         }
-                        funcInfo.Icon = funcInfo.Icon + ".png";
+                        if (System.IO.File.Exists(funcInfo.Icon + ".png"))
+                        {
+                            funcInfo.Icon = funcInfo.Icon + ".png";
+                        }
                     }
                 }
                 else
