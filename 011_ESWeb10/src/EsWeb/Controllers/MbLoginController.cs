@@ -199,13 +199,20 @@ namespace EsWeb.Controllers
             string[] p = sesIdwithDb.Split('_');
 
             CESTypeConnState conn = GetConnBeforeLogin("", 0, p[1]);
-            var login = StateManager.CheckLoginType(Request.UserAgent);
-            conn.loginInfo.loginType = login.iLoginType;
+            try
+            {
+                var login = StateManager.CheckLoginType(Request.UserAgent);
+                conn.loginInfo.loginType = login.iLoginType;
 
-            cESM repoM = new cESM();
-            repoM.Connect(conn, "", "");
+                cESM repoM = new cESM();
+                repoM.Connect(conn, "", "");
 
-            repoM.TerminateSession(p[0], Util.GetString(mRm, "R84684", "登录前释放失效链接"));
+                repoM.TerminateSession(p[0], Util.GetString(mRm, "R84684", "登录前释放失效链接"));
+            }
+            finally
+            {
+                CloseConnBeforeLogin(conn);
+            }
 
             return Api();
         }
@@ -218,8 +225,9 @@ namespace EsWeb.Controllers
         {
             string db = "";            
             MbSettingRepository repo = new MbSettingRepository();
-            CESTypeConnState conn;
-            if (thisConn == null)
+            CESTypeConnState conn = default;
+            bool connBeforeLogin = thisConn == null;
+            if (connBeforeLogin)
             {
                 if(string.IsNullOrWhiteSpace(app))
                 {
@@ -234,6 +242,8 @@ namespace EsWeb.Controllers
                 repo.Connect(st, "", "");
                 db = st.db;
             }
+            try
+            {
 
             //取得设置库对应db
             ESApplicationRepo oRepoApp = new ESApplicationRepo();
@@ -317,8 +327,14 @@ namespace EsWeb.Controllers
                     funcOrg = funOrgType,
                     startScan = bStartScan,
                     bDoingInTodo = bdoingInTodo,
-                    pwdTip = Util.GetPwdTip(repo.st,oApp.Db)
+                    pwdTip = Util.GetPwdTip(repo.st, oApp != null ? oApp.Db : db)
                 }));
+            }
+            finally
+            {
+                if (connBeforeLogin)
+                    CloseConnBeforeLogin(conn);
+            }
         }
 
 
@@ -326,6 +342,8 @@ namespace EsWeb.Controllers
         //10.37.4 SaveGlobalConfig
         public ApiResult SaveGlobalConfig()
         {
+            if (thisConn == null)
+                return Api(-1, "未登录");
             Util.WriteSetting("WebUrl", Request["WebUrl"]);
             Util.WriteSetting("ProxyServer", Request["ProxyServer"]);
             Util.WriteSetting("ProxyPort", Request["ProxyPort"]);
