@@ -163,7 +163,7 @@ namespace EsWeb.Controllers
                         cESQryFld OldRtf = new cESQryFld();
                         if (ri.RtfId > 0 && table == null)
                         {
-                            OldRtf = model.QryData.Qry20.Flds.FirstOrDefault(o => { return o.FldId == ri.RtfId; });
+                            OldRtf = model.QryData.Qry20.Flds.FirstOrDefault(o => { return o.FldId == ri.RtfId; }) ?? new cESQryFld();
                             TableFixLayout = OldRtf.FldName;
                         }
                         if (table == null)
@@ -175,7 +175,7 @@ namespace EsWeb.Controllers
                                 else if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType.qrcode) iType = (int)CESEnum_SpecialBaseType.qrcode;
                                 else if (OldRtf.SpecialBaseType == CESEnum_SpecialBaseType.signature) iType = (int)CESEnum_SpecialBaseType.signature;
                             }
-                            var deta = model.QryData != null ? allFlds2[ri.RtfId] : "";
+                            var deta = model.QryData != null && allFlds2.ContainsKey(ri.RtfId) ? allFlds2[ri.RtfId] : "";
                             var val = deta;
                             var thumb = val;
                             var picName = "";
@@ -183,7 +183,7 @@ namespace EsWeb.Controllers
                             {
                                 if (ri.BaseType == (int)CESEnum_BaseType.esBaseTypePic)
                                 {
-                                    picName = model.QryData.GetPicFldPath(allFlds2[ri.RtfId]);
+                                    picName = model.QryData.GetPicFldPath(deta);
                                     if (!string.IsNullOrEmpty(picName))
                                     {
                                         picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
@@ -191,7 +191,7 @@ namespace EsWeb.Controllers
                                 }
                                 else if (ri.BaseType == (int)CESEnum_BaseType.esBaseTypeLink || iType == (int)CESEnum_SpecialBaseType.pic)
                                 {
-                                    picName = model.QryData.GetLinkFldPath(allFlds2[ri.RtfId]);
+                                    picName = model.QryData.GetLinkFldPath(deta);
                                     if (!string.IsNullOrEmpty(picName))
                                     {
                                         picName = Util.MakeRelative(Util.MapPath(Redirect_Host + picName));
@@ -254,7 +254,7 @@ namespace EsWeb.Controllers
                                 RtFld oRtf = new RtFld();
                                 if (ri.RtfId > 0)
                                 {
-                                    oRtf = table.Flds().FirstOrDefault(o => { return o.RtfId == ri.RtfId; });
+                                    oRtf = table.Flds().FirstOrDefault(o => { return o.RtfId == ri.RtfId; }) ?? new RtFld();
                                     TableFixLayout = oRtf.FldName;
                                 }
                                 int iType = ri.BaseType;
@@ -488,6 +488,7 @@ namespace EsWeb.Controllers
             int rowIndex = ConvertHelper.ToInt32(Request["rowIndex"]);
             string funcId = "";
             ESQryData oQryData = Cache.Get<ESQryData>("QryData");
+            if (oQryData == null) return Api(-1, Util.GetString(mRm, "R83186", "连接不存在"));
             var rst = oQryData.OpenLink(HttpContext, dtId, fldId, rowIndex, Session, ref funcId);
             if (!funcId.Equals("") && !funcId.Equals("0") && !MbFormHelper.HasFuncNotWithUser(funcId, st)) return Api(-1, Util.GetString(mRm, "R212", "链接模板未设置为手机应用模块"));
             return Api(rst);
@@ -754,7 +755,7 @@ namespace EsWeb.Controllers
                 {
                     EchoError(repoQry);
                 }
-                if (il.Items.Count == 0)
+                if (il != null && il.Items.Count == 0)
                 {
                     if (qry != null && qry.Flds.Count > 0)
                     {
@@ -762,7 +763,7 @@ namespace EsWeb.Controllers
                         {
                             il.Items.Add(new MbInventoryItem() { ListId = oFuncInfo.FormList, FldId = rtf });
                         }
-                        il.ItemAdvs.Clear();
+                        if (il.ItemAdvs != null) il.ItemAdvs.Clear();
                         if (!reposSysList.Save(il))
                         {
                             EchoError(reposSysList);
