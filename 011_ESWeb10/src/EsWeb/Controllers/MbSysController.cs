@@ -577,7 +577,7 @@ namespace EsWeb.Controllers
                            id = it.Id,
                            name = it.Name,
                            ruleKey = it.RuleKey,
-                           canDel= (!it.OtherCanUpd && st.loginInfo.userId != it.CreUId)
+                           canDel= (it.OtherCanUpd || st.loginInfo.userId == it.CreUId)
                        }
             });
 
