@@ -57,7 +57,7 @@ namespace EsWeb.Controllers
                 {
                     iss = issuer, aud = resource, sub = info.userLogin,
                     es_uid = info.userId,
-                    es_db = st.db, scope = string.Join(" ", scopes.ToArray()),
+                    es_db = cst.db, scope = string.Join(" ", scopes.ToArray()),
                     iat = now, exp = exp, jti = Guid.NewGuid().ToString("N"),
                     dotnetSesId = "",
                     es_name = info.userName, es_roles = roles.ToArray(),
