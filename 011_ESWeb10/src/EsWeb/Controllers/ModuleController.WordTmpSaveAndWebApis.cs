@@ -221,7 +221,7 @@ namespace EsWeb.Controllers
                     fld.RtfNo = oField.No;
                     if (wtbl != null)
                     {
-                        fld.Hidden = wtbl.Flds.FirstOrDefault(f => f.Id == oField.Id).Hidden;
+                        fld.Hidden = wtbl.Flds.FirstOrDefault(f => f.Id == oField.Id)?.Hidden ?? fld.Hidden;
                     }
                 }
 
