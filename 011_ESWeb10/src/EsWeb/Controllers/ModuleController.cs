@@ -249,7 +249,7 @@ namespace EsWeb.Controllers {
 			var repo = new ESSmCmdQryRepo();
 			repo.Connect(st);
 			var obj = FillSmQry(id, cmd, inputs, desc, result, ds, conds, filter, fills);
-			if (withAuth)
+			if (withAuth && this.st.loginInfo.isAuthAdmin)
 			{
 				obj.Acl.Clear();
 				if (auths != null)
