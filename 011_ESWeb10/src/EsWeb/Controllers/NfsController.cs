@@ -130,7 +130,7 @@ namespace EsWeb.Controllers
                     {
                         if (path.StartsWith(dict["name"]))
                         {
-                            if (path.Length != dict["name"].Length && path.Substring(dict["name"].Length - 1, 1) != Path.DirectorySeparatorChar.ToString())
+                            if (path.Length != dict["name"].Length && path.Substring(dict["name"].Length, 1) != Path.DirectorySeparatorChar.ToString())
                                 continue;
 
                             path = dict["name"] + "|" + path.Substring(dict["name"].Length);
@@ -165,6 +165,8 @@ namespace EsWeb.Controllers
                 int errNum = Nfs.GetLastError(ref sMsg);
                 if (errNum == 0)
                     EchoError(-1, mRm.GetString("R84053"));
+                else
+                    EchoError(-1, errNum + ", " + sMsg);
             }
             return PhysicalFile(temp, "application/octet-stream", Path.GetFileName(path.Split('|')[1]));
         }
