@@ -284,7 +284,7 @@ namespace EsWeb.Controllers
             return new HttpResponseMessage(code) { Content = new StringContent(JsonConvert.SerializeObject(res)) };
         }
 
-        [HttpPost]
+        [NonAction]
         public HttpResponseMessage TestUpload()
         {
             string param = "";
