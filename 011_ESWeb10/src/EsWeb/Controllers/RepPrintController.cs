@@ -112,6 +112,11 @@ namespace EsWeb.Controllers
                                 imgHeight = width / imgRatio;
                             }
                         }
+                        else if (width * 1.0f / height > imgRatio)
+                        {
+                            imgHeight = height;
+                            imgWidth = imgHeight * imgRatio; // result2,保证居中
+                        }
                         else
                         {
                             imgHeight = width / imgRatio;
@@ -387,6 +392,8 @@ namespace EsWeb.Controllers
             // 更改tp中的数据：rows、cols
             for (var i = 0; i < sheetsSize.Count; i++)
             {
+                rowHeights.Clear();
+                colWidths.Clear();
                 // 如果是刷新
                 if (hasRefreshHeights.ContainsKey(i+1) && hasRefreshHeights[i + 1])
                 {
@@ -841,7 +848,8 @@ namespace EsWeb.Controllers
             else
             {
                  var kk = ConvertHelper.ToString(Request["kk"]);
-                var sessCase = Session.Get<Dictionary<string, SessionCaseBook>>("ESRepcases")[kk];
+                SessionCaseBook sessCase = null;
+                Session.Get<Dictionary<string, SessionCaseBook>>("ESRepcases").TryGetValue(kk, out sessCase);
                 if (sessCase == null)
                 {
                     return Api(-1, mRm.GetString("R84032"));
@@ -902,6 +910,9 @@ namespace EsWeb.Controllers
         {
             if (sOptions.IndexOf('|') > 0) {
                 sOptions = sOptions.Split('|')[0];
+            }
+            if (string.IsNullOrEmpty(sOptions)) { // at www/wps
+                sOptions = "1,0,1";
             }
 
             var clearform = true;
@@ -1144,7 +1155,7 @@ namespace EsWeb.Controllers
         /// <returns></returns>
         public ApiResult WpsRepPrint(string kk, int activesheet = 0, string options="", string data="", string vals="")
         {
-            WebBookRepo oWebBook = LoadCase(kk, true);
+            oWebBook = LoadCase(kk, true);
             if (!string.IsNullOrEmpty(data)){
                 List<FldVal> fldVals = JsonConvert.DeserializeObject<List<FldVal>>(data);
                 oWebBook.JsCaseBook.SetVals(fldVals);
