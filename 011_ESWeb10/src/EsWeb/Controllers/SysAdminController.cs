@@ -1626,10 +1626,14 @@ namespace EsWeb.Controllers
 
             //旧订阅源
             if(oSyncSetting.Scopes.ContainsKey(subServerId) && oSyncSetting.Scopes[subServerId] !=  null)
+            {
                 if(isSubAll)
                     oSyncSetting.Scopes[subServerId] = new ESSubscribeScopes();
                 else
                     oSyncSetting.Scopes[subServerId] = list;
+            }
+            else if(!isSubAll)
+                oSyncSetting.Scopes[subServerId] = list;
 
             if(!oRepo.Save(oSyncSetting))
                 return Api(-1,oRepo.ErrNumber + ":" + oRepo.ErrDescription);
@@ -2114,6 +2118,7 @@ namespace EsWeb.Controllers
 
                 // 即时通讯,处理同时起停问题
                     ESSysSettingRepo oSys = new ESSysSettingRepo();
+                    oSys.Connect(st);
                     ESImSetting oIm = oSys.GetIm();
                     if(oIm.UseIm)
                         c("GalteNia");
@@ -2785,6 +2790,7 @@ namespace EsWeb.Controllers
         public ApiResult SaveNfsSetting(int cmdPort, int dataPort, bool esServerFixed, string fixedEsServerIP,  string safeEsServerList, bool useWindowsAuthentication, string ipTransList)
         {
             NFSServerIni oIni = new NFSServerIni();
+            oIni.Read(ServerIni._GetIniFile("NFSServer.ini"));
             oIni.CmdPort = cmdPort;
             oIni.DataPort = dataPort;
             oIni.EsServerFixed = esServerFixed;
