@@ -170,7 +170,7 @@ namespace EsWeb.Controllers
             int port = ConvertHelper.ToInt32(Request["Port"]);
             string winUser = Request["WinUser"];
             string winUserPwd = new cNFSServer().EncrpytWinUserPwd(Request["winUserPwdDecrypted"]);
-            if (!string.IsNullOrWhiteSpace(server.Ip) && (ip != server.Ip || path != folder.Path))
+            if (string.IsNullOrWhiteSpace(server.Ip) || ip != server.Ip || path != folder.Path)
             { //如果ip和文件夹地址更改了至少有一个，则做以下检查
                 if (!repo.CheckNFSFolderPathCross(ip, path))
                 {
