@@ -302,7 +302,7 @@ public class ESSyncLdapRepo : ESAutoTaskRepo
                 {
                     ThrowError(GetErrMsg(55606));
                 }
-                else
+                else if (!string.IsNullOrEmpty(xmlErrInfo))
                 {
                     ThrowError(xmlErrInfo);
                 }

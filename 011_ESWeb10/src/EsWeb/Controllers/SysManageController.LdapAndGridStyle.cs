@@ -299,15 +299,18 @@ namespace EsWeb.Controllers
             string strErr = "";
             xml = hs.GetUsersFromLDSNew(ref strErr, filter);
             // Any error text from the first lookup triggers a retry through GetUsersFromLDSNew2.
-            // The request then ends with an error whatever the retry returns: a resource message
-            // when the second error is "1", otherwise the second error text, which may be empty.
+            // If the retry also fails, the request ends with an error: a resource message when
+            // the second error is "1", otherwise the second error text.
             if (!string.IsNullOrEmpty(strErr))
             {
                 xml = hs.GetUsersFromLDSNew2(ref strErr, filter);
                 if (strErr == "1")
                     return Api(-1, mRm.GetString("R84097"));
 
-                return Api(-1, strErr);
+                if (!string.IsNullOrEmpty(strErr))
+                    return Api(-1, strErr);
+                if (string.IsNullOrEmpty(xml))
+                    return Api(-1, mRm.GetString("R84098"));
             }
             else
             {
@@ -342,14 +345,13 @@ namespace EsWeb.Controllers
                 {
                     for (int j = 0; j < dept.Count; j++)
                     {
-                        // The lookup key uses FullName with "-" replaced by "/", while
-                        // allChargeFullName keeps the raw FullName. The department filter on the
-                        // LDAP attribute and the later deptId lookup therefore only agree when the
-                        // name contains no "-". The ContainsKey check stops Add from throwing when
+                        // The lookup key and allChargeFullName both use FullName with "-" replaced
+                        // by "/", so the department filter on the LDAP attribute and the later
+                        // deptId lookup agree. The ContainsKey check stops Add from throwing when
                         // two charged ids map to the same full name.
                         if (dept[j].Id == Convert.ToInt32(strManageDeptId[i]) && !deptHashTable.ContainsKey(dept[j].FullName.Replace("-", "/")))//deptname---id
                         {
-                            Pubfunc.f_appItemToList(dept[j].FullName, ref allChargeFullName, ",", false);
+                            Pubfunc.f_appItemToList(dept[j].FullName.Replace("-", "/"), ref allChargeFullName, ",", false);
                             authDeptIds.Add(new
                             {
                                 id = dept[j].Id,
