@@ -55,7 +55,7 @@ namespace EsWeb.Controllers
             {
                 // Each step is returned with the name of the template whose RtId matches its
                 // Operand, so the page can show names instead of ids.
-                result.Steps.Add(Util.Mixin(step, new { OperandRtName = ts.FirstOrDefault(d => d.RtId == step.Operand).RtName }));
+                result.Steps.Add(Util.Mixin(step, new { OperandRtName = ts.FirstOrDefault(d => d.RtId == step.Operand)?.RtName }));
             }
 
             return Api(result);
@@ -197,7 +197,7 @@ namespace EsWeb.Controllers
             {
                 // Resave steps are matched on TableId against templates loaded without workflow
                 // ones.
-                result.Steps.Add(Util.Mixin(step, new { TRtName = ts.FirstOrDefault(d => d.RtId == step.TableId).RtName }));
+                result.Steps.Add(Util.Mixin(step, new { TRtName = ts.FirstOrDefault(d => d.RtId == step.TableId)?.RtName }));
             }
 
             return Api(result);
@@ -325,7 +325,7 @@ namespace EsWeb.Controllers
             foreach (var step in task.Steps)
             {
                 // Op is sent as its integer value in OpName, next to the matched template name.
-                result.Steps.Add(Util.Mixin(step, new { RtName = ts.FirstOrDefault(d => d.RtId == step.RtId).RtName,OpName=(int)step.Op }));
+                result.Steps.Add(Util.Mixin(step, new { RtName = ts.FirstOrDefault(d => d.RtId == step.RtId)?.RtName,OpName=(int)step.Op }));
             }
 
             return Api(result);
