@@ -600,7 +600,7 @@ namespace EsWeb.Controllers
                     item.SuperNo = "_root";
                 }
 
-                if (oDept.Id != 0)
+                if (oDept.Id == 0)
                 {
                     oDept.CreUid = thisConn.m_stateForEsCore3.loginInfo.userId;
                     oDept.CreUName = thisConn.m_stateForEsCore3.loginInfo.userName;
