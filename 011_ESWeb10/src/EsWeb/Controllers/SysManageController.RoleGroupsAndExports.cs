@@ -234,7 +234,7 @@ namespace EsWeb.Controllers
                 switch (moveOp)
                 {
                     case "down":
-                        if (currNum == oList.Count)
+                        if (itemIndex == oList.Count - 1)
                         {
                             return Api(-1, mRm.GetString("R84005"));
                         }
@@ -374,7 +374,7 @@ namespace EsWeb.Controllers
                 }
                 var id = DBHelper.GetSysId(thisConn.m_stateForEsCore3, CESEnum_SysId.SysIdRoleId);
                 newRole.Id = id;
-                role.SuperRoleId = newRole.Id;
+                role.Id = newRole.Id;
                 if (!rRepo.Save(newRole))
                 {
                     return Api(-1, rRepo.ErrNumber + ":" + rRepo.ErrDescription);
