@@ -628,7 +628,7 @@ namespace EsWeb.Controllers
                 UserId = userId,
                 SignatureFilePath = st.loginInfo.workDir + Path.DirectorySeparatorChar + Path.GetFileName(filePath)
             };
-            if (Util.IsForbiddonUploadFile(file.FileName))
+            if (Util.IsForbiddonUploadFile(file.FileName) || Util.IsForbiddonUploadFile(sign.SignatureName))
             {
                 return Api(-1, "forbidden 403", null, 403);
             }
