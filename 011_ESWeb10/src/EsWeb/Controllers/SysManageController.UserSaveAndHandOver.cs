@@ -475,7 +475,7 @@ namespace EsWeb.Controllers
                 }
                 foreach (var item in uidArr)
                 {
-                    if (item == "1")
+                    if (Convert.ToInt32(item) == 1)
                     {
                         if (thisConn.m_stateForEsCore3.loginInfo.userId != 1) //非Id为1的用户，不能修改Id为1的用户。
                         {
