@@ -51,7 +51,7 @@ namespace EsWeb.Controllers
             var pageId = ConvertHelper.ToInt32(this.Request["pageId"]);
             var pageSize = ConvertHelper.ToInt32(this.Request["pageSize"]);
             var state = ConvertHelper.ToInt32(this.Request["state"]);
-            var search = this.Request["search"].ToLower();
+            var search = (this.Request["search"] ?? "").ToLower();
             var sort = this.Request["sort"];
             var order = ConvertHelper.ToInt32(this.Request["order"]) != 1 ? CESEnum_OrdType.eOrderByDesc : CESEnum_OrdType.eOrderByAsc;
             var global = ConvertHelper.ToInt32(this.Request["global"]);
@@ -337,7 +337,7 @@ namespace EsWeb.Controllers
             var pageSize = ConvertHelper.ToInt32(this.Request["pageSize"]);
             var state = ConvertHelper.ToInt32(this.Request["state"]);
             var taskType = ConvertHelper.ToInt32(this.Request["taskType"]);
-            var search = this.Request["search"].ToLower();
+            var search = (this.Request["search"] ?? "").ToLower();
             var global = ConvertHelper.ToInt32(this.Request["global"]);
             var targetId = ConvertHelper.ToInt32(this.Request["appId"]);
             var sort = this.Request["sort"];

@@ -751,7 +751,7 @@ namespace EsWeb.Controllers
             int pageId = ConvertHelper.ToInt32(Request["pageId"]);
             int pageSize = ConvertHelper.ToInt32(Request["pageSize"]);
             int state = ConvertHelper.ToInt32(Request["state"]);
-            string search = Request["search"].ToLower();
+            string search = (Request["search"] ?? "").ToLower();
             string sort = Request["sort"];
             CESEnum_OrdType order = ConvertHelper.ToInt32(Request["order"]) == 1 ? CESEnum_OrdType.eOrderByAsc : CESEnum_OrdType.eOrderByDesc;
             int global = ConvertHelper.ToInt32(Request["global"]);
@@ -805,12 +805,12 @@ namespace EsWeb.Controllers
                         lst.Add(new
                         {
                             EmId = recordSet.get_fieldsText("EmId", null),
-                            AppId = app.AppId,
+                            AppId = app != null ? app.AppId : m_appId,
                             EmBody = sEmBody,
                             CreTime = recordSet.get_fieldsDate("CreTime", new DateTime()),
                             MailTo = sMailTo,
                             EmSubject = sSubject,
-                            AppName = app.AppName,
+                            AppName = app != null ? app.AppName : "",
                         });
                     }
                     recordSet.MoveNext();
