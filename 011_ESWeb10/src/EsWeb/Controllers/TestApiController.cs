@@ -21,7 +21,6 @@ namespace EsWeb.Controllers
         }
 
         [System.Web.Mvc.HttpPost]
-        [System.Web.Mvc.AllowAnonymous]
         public string OrderState()
         {
             Input_OrderState req = null;
