@@ -253,7 +253,7 @@ namespace EsWeb.Controllers{
 				// The first EnumFormsA call passes a zero-size buffer only to learn the byte
 				// count. The array is sized from that count, so a printer reporting 0 bytes gives
 				// an empty array and _pforms[0] below throws.
-				_pforms = new FORM_INFO_1[_pcbNeeded2 / Marshal.SizeOf(new FORM_INFO_1())];
+				_pforms = new FORM_INFO_1[(_pcbNeeded2 + Marshal.SizeOf(new FORM_INFO_1()) - 1) / Marshal.SizeOf(new FORM_INFO_1())];
 
 
 				// The call must pass the byte count, not the element count. Only the first
