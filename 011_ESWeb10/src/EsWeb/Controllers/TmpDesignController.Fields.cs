@@ -273,8 +273,8 @@ namespace EsWeb.Controllers
             names.AddRange(mtb.Fields.Select(f => f.Name));
 
             ESAttchField it = mtb.AttchFields.FirstOrDefault(f => f.Id == id);
-            // When an existing link entry is edited, every other attached field goes into udfs.
-            // For a new entry udfs stays empty.
+            // When an existing link entry is edited, the link fields sharing its table and join
+            // condition go into udfs. For a new entry udfs stays empty.
             List<ESAttchField> udfs = new List<ESAttchField>(); // 删除的各项，修改则存储在Id里面
             List<ESAttchField> ufs = new List<ESAttchField>(); // 新增的各项，修改则不存储在此
             // 计算连接条件
@@ -283,8 +283,8 @@ namespace EsWeb.Controllers
             {
                 // The edited entry's own name is left out of the clash list, so its name can be
                 // saved again unchanged.
-                names.AddRange(mtb.AttchFields.Where(f => f.Id != it.Id).Select(f => f.Name));
-                udfs.AddRange(mtb.AttchFields.Where(f => f.Id != it.Id));
+                names.AddRange(mtb.AttchFields.Where(f => !IsSameLinkGroup(f, it)).Select(f => f.Name));
+                udfs.AddRange(mtb.AttchFields.Where(f => IsSameLinkGroup(f, it)));
             }
             else
                 names.AddRange(mtb.AttchFields.Select(f => f.Name));
@@ -324,6 +324,12 @@ namespace EsWeb.Controllers
                 EchoError(arepo);
 
             return Api();
+        }
+
+        private static bool IsSameLinkGroup(ESAttchField f, ESAttchField it)
+        {
+            return f.Id == it.Id || (f.AttchType == CESEnum_AttchFldType.JoinFld && it.AttchType == CESEnum_AttchFldType.JoinFld &&
+                String.Equals(f.Dt, it.Dt) && String.Equals(f.JoinCond, it.JoinCond));
         }
         #endregion
 
