@@ -343,6 +343,7 @@ namespace EsWeb.Controllers
             // 先获取当前的规则ID序列。
             CESType_FilterRule filter = new CESType_FilterRule();
             filter.rtIds = rtId;
+            filter.ContainDisabled = true;
 
             cRuleBaseRepo ruleRepo = new cRuleBaseRepo();
             ruleRepo.Connect(thisConn.m_stateForEsCore3, "", "");
