@@ -31,10 +31,10 @@ namespace EsWeb.Controllers
             string tbl2 = "";
             var d2l = DBHelper.CreateDba2Local(tmp.localConn);
             for (int i = 0; i < agrs.Length; i++) {
-                // Each entry must be "name:value". An entry with no ':' throws, and anything after
-                // a second ':' is dropped.
+                // Each entry must be "name:value". An entry with no ':' throws, and the value runs
+                // from the first ':' to the end.
                 var f1 = agrs[i].Split(':')[0];
-                var val = agrs[i].Split(':')[1];
+                var val = agrs[i].Split(new[] { ':' }, 2)[1];
 
                 var arr = f1.Split('.');
                 var ok = false;
@@ -608,7 +608,7 @@ namespace EsWeb.Controllers
             wf1.SelfAcl = wf.SelfAcl;
             wf1.RtId = wf.RtId;
 
-            foreach (var l in graphic.lines.Where(p => p.lColor.StartsWith("#"))) {
+            foreach (var l in graphic.lines.Where(p => p.lColor != null && p.lColor.StartsWith("#"))) {
                 //html中的16进制颜色值
                 Color c = Color.FromArgb(int.Parse(l.lColor.Substring(1, 2), System.Globalization.NumberStyles.HexNumber),
                                             int.Parse(l.lColor.Substring(3, 2), System.Globalization.NumberStyles.HexNumber),
