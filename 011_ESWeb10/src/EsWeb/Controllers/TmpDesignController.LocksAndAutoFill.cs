@@ -91,8 +91,10 @@ namespace EsWeb.Controllers
             }
             else
             {
+                List<cWfLink> links = new List<cWfLink>();
+                foreach (cWfLink link in wf.Links) links.Add(link);
                 wfProc.Links.Clear();
-                foreach (cWfLink link in wf.Links)
+                foreach (cWfLink link in links)
                 {
                     wfProc.Links.Add(link.ShapeName, link);
                 }
