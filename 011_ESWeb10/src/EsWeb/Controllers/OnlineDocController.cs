@@ -47,7 +47,7 @@ namespace EsWeb.Controllers
             DateTime firstDateTime = tempDto.LocalDateTime;
             //算出时间差，与系统时间进行比较，超过10分钟就判定时间错误
             TimeSpan t = now.Subtract(firstDateTime);
-            if (t.TotalMinutes >= 10)
+            if (Math.Abs(t.TotalMinutes) >= 10)
             {
                 return false;
             }

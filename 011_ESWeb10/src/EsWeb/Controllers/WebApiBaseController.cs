@@ -145,7 +145,7 @@ namespace EsWeb.Controllers
          var tm = startTime.AddSeconds(num);
          var dt = tm.LocalDateTime;
          var span = now.Subtract(dt);
-         if (span.TotalMinutes >= 10)
+         if (Math.Abs(span.TotalMinutes) >= 10)
             return false;
          return true;
       }
