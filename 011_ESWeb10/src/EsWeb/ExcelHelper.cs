@@ -95,18 +95,19 @@ namespace EsWeb
         /// <returns>返回的DataSet</returns> 
         public static DataSet ReadExcel(string path, bool allSheets = false, CESEnum_fileFormat fmt = CESEnum_fileFormat.xls)
         {
-            // If the first attempt fails, this stream is left open when the second one is created.
+            // Each attempt opens its own stream and closes it once the read is done.
             FileStream fileStream = new FileStream(path, FileMode.Open, FileAccess.Read);
-            // The allSheets argument is not passed on, so only the first sheet is ever read
-            // through this overload.
-            DataSet ds = ReadExcel(fileStream, false, fmt);
+            // The allSheets argument is passed on to the stream overload.
+            DataSet ds = ReadExcel(fileStream, allSheets, fmt);
+            fileStream.Dispose();
             if (ds == null)
             {
                 fileStream = new FileStream(path, FileMode.Open, FileAccess.Read);
                 // On a failed parse the format is swapped for the retry; fmt itself is not used by
                 // the stream overload.
                 fmt = fmt == CESEnum_fileFormat.xlsx ? CESEnum_fileFormat.xls : CESEnum_fileFormat.xlsx;
-                ds = ReadExcel(fileStream, false, fmt);
+                ds = ReadExcel(fileStream, allSheets, fmt);
+                fileStream.Dispose();
                 // Both attempts failed, so an empty DataSet is returned rather than null.
                 if (ds == null)
                     return new DataSet();
@@ -146,23 +147,24 @@ namespace EsWeb
 
                     foreach (ICell cell in row.Cells)
                     {
-                        // StringCellValue throws on a numeric header cell, and that exception is
-                        // caught by the outer catch, ending the whole read.
-                        if (string.IsNullOrEmpty(cell.StringCellValue))
+                        // The header cell is read as text whatever its type, so a numeric header
+                        // becomes its displayed value.
+                        if (string.IsNullOrEmpty(cell.ToString()))
                         {
                             //excel可能存在中间列 列头为空冲突导致列重复列名重复问题 故直接break
                             break;
                         }
                         else
                         {
-                            dt.Columns.Add(cell.StringCellValue);
+                            dt.Columns.Add(cell.ToString());
                         }
                     }
-                    // Rows are counted by PhysicalNumberOfRows, so a gap of missing rows shortens
-                    // the range read, and GetRow returns null for a gap, which throws.
+                    // A missing row ends the sheet, as a fully empty row does below.
                     for (int j = 1; j < sheet.PhysicalNumberOfRows; j++)
                     {
                         IRow objRow = sheet.GetRow(j);
+                        if (objRow == null)
+                            break;
                         string[] str = new string[dt.Columns.Count];
                         for (var k = 0; k < dt.Columns.Count; k++)
                         {
