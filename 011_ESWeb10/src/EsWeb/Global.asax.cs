@@ -765,37 +765,43 @@ namespace EsWeb
 
         public T Get<T>()
         {
-            // This passes Pre as the key, so the lookup is Pre+Pre. It does not read the value
+            // This passes an empty key, so the lookup is Pre. It reads the value
             // written by Set<T>(obj), which stores under Pre.
-            return Get<T>(Pre);
+            return Get<T>("");
         }
 
         void _SaveKeys(string key)
         {
-            if (!Keys.ContainsKey(Pre))
+            lock (Keys)
             {
-                Keys.Add(Pre, new HashSet<string>());
-            }
-            if (!Keys[Pre].Contains(key))
-            {
-                Keys[Pre].Add(key);
+                if (!Keys.ContainsKey(Pre))
+                {
+                    Keys.Add(Pre, new HashSet<string>());
+                }
+                if (!Keys[Pre].Contains(key))
+                {
+                    Keys[Pre].Add(key);
+                }
             }
         }
 
         public void Clear()
         {
-            if (!Keys.ContainsKey(Pre))
+            lock (Keys)
             {
-                return;
+                if (!Keys.ContainsKey(Pre))
+                {
+                    return;
+                }
+                // Entries are deleted before the user's key set is dropped, so a failing Remove leaves
+                // the registry in place.
+                foreach (var key in Keys[Pre])
+                {
+                    WebCache.Remove(key);
+                }
+                Keys[Pre].Clear();
+                Keys.Remove(Pre);
             }
-            // Entries are deleted before the user's key set is dropped, so a failing Remove leaves
-            // the registry in place.
-            foreach (var key in Keys[Pre])
-            {
-                WebCache.Remove(key);
-            }
-            Keys[Pre].Clear();
-            Keys.Remove(Pre);
         }
 
         public void Set<T>(T obj)
@@ -804,8 +810,8 @@ namespace EsWeb
         }
 
         /// <summary>
-        /// This registry is static and kept in process memory, shared by all instances and not
-        /// locked. With Redis, Clear only reaches keys set through this process.
+        /// This registry is static and kept in process memory, shared by all instances and
+        /// accessed under a lock on itself. With Redis, Clear only reaches keys set through this process.
         /// </summary>
         static Dictionary<string, HashSet<string>> Keys = new Dictionary<string, HashSet<string>>();
         public T Get<T>(string key)
