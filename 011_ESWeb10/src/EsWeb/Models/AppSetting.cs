@@ -10,7 +10,7 @@ namespace EsWeb.Models
     public class AppSetting
     {
         /// <summary>
-        /// Shared single instance; the Dictionary behind it has no locking.
+        /// Shared single instance; access to the Dictionary behind it is locked.
         /// </summary>
         public static AppSetting Current = new AppSetting();
         /// <summary>
@@ -43,7 +43,10 @@ namespace EsWeb.Models
         /// </summary>
         public void ReLoad()
         {
-            AppSettings.Clear();
+            lock (AppSettings)
+            {
+                AppSettings.Clear();
+            }
         }
 
         public MbSetting this[string db]
@@ -51,11 +54,14 @@ namespace EsWeb.Models
             // Loads a database's settings on first access and then caches them until ReLoad.
             get
             {
-                if (!AppSettings.ContainsKey(db))
+                lock (AppSettings)
                 {
-                    AppSettings.Add(db, GetAppSetting(db));
+                    if (!AppSettings.ContainsKey(db))
+                    {
+                        AppSettings.Add(db, GetAppSetting(db));
+                    }
+                    return AppSettings[db];
                 }
-                return AppSettings[db];
             }
         }
 
