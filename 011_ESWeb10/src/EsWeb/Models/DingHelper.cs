@@ -200,7 +200,7 @@ namespace EsWeb.Models
                 string result = "";
                 var param = new
                 {
-                    call_back_tag = "[user_add_org, user_modify_org,user_leave_org]",
+                    call_back_tag = new[] { "user_add_org", "user_modify_org", "user_leave_org" },
                     token = token,
                     aes_key = aeskey,
                     url = urlCallBack
@@ -542,7 +542,7 @@ namespace EsWeb.Models
                     return false;
                 }
 
-                string url = string.Format("https://oapi.dingtalk.com/user/delete?access_token={0}&id={1}",
+                string url = string.Format("https://oapi.dingtalk.com/user/delete?access_token={0}&userid={1}",
                     m_sAccessToken, userId);
                 string result = "";
                 result = WebUtility.GetData(ref m_err, url);
@@ -583,8 +583,8 @@ namespace EsWeb.Models
                     return false;
                 }
 
-                // This posts to the same user/update address as UpdateUser.
-                string url = string.Format("https://oapi.dingtalk.com/user/update?access_token={0}",
+                // This posts to the user/batchdelete address.
+                string url = string.Format("https://oapi.dingtalk.com/user/batchdelete?access_token={0}",
                     m_sAccessToken);
 
                 string result = "";
