@@ -36,7 +36,7 @@ namespace EsWeb.Models
                 model.tel = deptUser.Value<string>("tel");
                 model.workPlace = deptUser.Value<string>("workPlace");
                 model.remark = deptUser.Value<string>("remark");
-                model.orderInDepts = "{" + model.department.ToString() + ":" + deptUser.Value<long>("order").ToString() + "}";
+                model.orderInDepts = "{" + deptId.ToString() + ":" + deptUser.Value<long>("order").ToString() + "}";
                 model.isAdmin = deptUser.Value<bool>("isAdmin");
                 model.isHide = deptUser.Value<bool>("isHide");
                 model.isLeader = deptUser.Value<bool>("isLeader");
