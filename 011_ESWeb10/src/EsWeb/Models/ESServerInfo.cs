@@ -98,7 +98,7 @@ namespace EsWeb.Models
             dict.Add("ProxyPort", this.ProxyPort.ToString());
             dict.Add("ProxyUser", this.ProxyUser);
             dict.Add("ProxyPwd", this.ProxyPwd);
-            dict.Add("ProxyDomin", this.ProxyDomain);
+            dict.Add("ProxyDomain", this.ProxyDomain);
             dict.Add("TxMapKey", this.TxMapKey);
             dict.Add("TxMapAppName", this.TxMapAppName);
 
