@@ -1714,7 +1714,7 @@ namespace EsWeb.Models
             m_oBaseBook.CalFormulasOnAutoIdsBeforeSave(dtRes.dataCal.resArrV);
 
             //应用前规则
-            if (!ApplyRuleBeforeCaseSave(dtRes.dataCal.ops, dtRes.dataCal.tables, dtRes.dataCal.resArrV))
+            if (!ApplyRuleBeforeCaseSave(ref dtRes.dataCal.ops, dtRes.dataCal.tables, ref dtRes.dataCal.resArrV))
                 return null;
             //保存到本地db
             if (!(m_oBaseBook.moBaseBook.xl_2_localDb(null, "", false)))
@@ -2021,7 +2021,7 @@ namespace EsWeb.Models
             return data;
         }
 
-        bool ApplyRuleBeforeCaseSave(Dictionary<string, ArrayList> ops, ArrayList dataTabels, ArrayList resArrV)
+        bool ApplyRuleBeforeCaseSave(ref Dictionary<string, ArrayList> ops, ArrayList dataTabels, ref ArrayList resArrV)
         {
             bool autoSave = false;
             bool modifyCell = false;
