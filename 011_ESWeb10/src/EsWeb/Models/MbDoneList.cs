@@ -116,14 +116,17 @@ namespace EsWeb.Models
                     if (tmp.IndexDesc.IndexOf(field.DtName + "." + realName) > -1)
                     {
                         dtName = field.DtName;
+                        if (("," + tbls + ",").IndexOf("," + dtName + "_wi,") < 0)
+                        {
+                            tbls = tbls + "," + dtName + "_wi";
+                            nameJoin = nameJoin + " and ES_v_Done.RcId = " + dtName + "_wi.ExcelServerRcId";
+                        }
                         if (where1 == "")
                             where1 = dtName + "_wi."+realName+" like N'%" + filter + "%' ";
                         else
                             where1 = where1 + "or " + dtName + "_wi."+realName+" like N'%" + filter + "%' ";
                     }
                 }
-                tbls = tbls + "," + dtName + "_wi";
-                nameJoin = " and ES_v_Done.RcId = " + dtName + "_wi.ExcelServerRcId";
             }
             
             if (where1 != "")
