@@ -873,7 +873,7 @@ namespace EsWeb.Models
                     int step = dt.RecordNum / dt.CountRn;
                     for (int k = 0; k < dt.CountRn; k++)
                     {
-                        if (i > 0) pos += step - 1;
+                        if (k > 0) pos += step - 1;
                         dt.RemoveRow(pos, 1);
                     }
                 }
@@ -1040,7 +1040,7 @@ namespace EsWeb.Models
             // match falls back to the first body row or column. Index = (row - r1) * bodyWidth +
             // (col - c1). For example, with a body 4 columns wide, row r1+2 and col c1+1 give 9.
             // Otherwise the record index i is returned unchanged.
-            if (row != 0 || col != 0)
+            if (row != -1 || col != -1)
             {
                 XlRng rng = baseBk.xlTables.Tables.Where(t => t.TabId == dt.RttId && t.Style == CESEnum_TabStyle.cross).FirstOrDefault().Flds[0].Rng;
                 if (row == -1) row = rng.r1;
@@ -1874,7 +1874,7 @@ namespace EsWeb.Models
                         // rebuilt once with expand=true. That flag stops a second round of growth
                         // and so prevents endless recursion. Cells gathered so far in this pass
                         // are thrown away.
-                        return _Params4GetBaseBook(curRttId, rowIndex, true);
+                        return _Params4GetBaseBook(rttId, rowIndex, true);
                     }
 
                     Dictionary<string, int> nextRow = new Dictionary<string, int>();
