@@ -31,7 +31,7 @@ namespace EsWeb.Models
                 int difNum = value - m_oDt.Count;
 
                 // Shrinking removes from the end until Count equals value. A negative value is
-                // ignored. Growing adds empty records but adds no per-row UI props, unlike AddRow.
+                // ignored. Growing adds empty records through AddRow, with per-row UI props.
                 if (difNum < 0 && value >= 0)
                 {
                     while (m_oDt.Count > value)
@@ -43,7 +43,7 @@ namespace EsWeb.Models
                 {
                     while (m_oDt.Count < value)
                     {
-                        m_oDt.Add(new Dictionary<string, FldV>());
+                        AddRow();
                     }
                 }
             }
@@ -474,10 +474,13 @@ namespace EsWeb.Models
             }
             for (int k = 0; k < num; k++)
             {
-                // Inserting at the same index num times puts num empty records at index. Only
-                // m_oDt changes. UI props stay at their old positions, so they no longer line up
-                // with shifted rows.
+                // Inserting at the same index num times puts num empty records at index. Each
+                // field gets its template UI prop at the same index, so UI props shift with rows.
                 m_oDt.Insert(index, new Dictionary<string, FldV>());
+                foreach (var f in Flds())
+                {
+                    m_hUiProp[f.FldName].Insert(index, f.UiProp);
+                }
             }
             return index;
         }
@@ -489,6 +492,13 @@ namespace EsWeb.Models
                 // Removing at the same position num times deletes num consecutive records starting
                 // at "at". It throws if fewer remain.
                 m_oDt.RemoveAt(at);
+                foreach (var f in Flds())
+                {
+                    if (at < m_hUiProp[f.FldName].Count)
+                    {
+                        m_hUiProp[f.FldName].RemoveAt(at);
+                    }
+                }
             }
         }
 
@@ -728,12 +738,15 @@ namespace EsWeb.Models
                     data = new List<string>()
                 };
                 // When Exchange is not 1, only the first result row is used. Each value field
-                // becomes one slice, titled by its item title.
+                // becomes one slice, titled by its item title; an empty table gives no slices.
                 if (chart.Exchange != 1)
                 {
-                    var items = chart.Items.Where(t => t.Type == "valuefield").Select(t => new { name = t.Title, value = dt.Rows[0][fieldsmap[t.RtfId]].ToString() });
-                    data.AddRange(items.ToArray());
-                    legend.data.AddRange(items.Select(n => n.name));
+                    if (dt.Rows.Count > 0)
+                    {
+                        var items = chart.Items.Where(t => t.Type == "valuefield").Select(t => new { name = t.Title, value = dt.Rows[0][fieldsmap[t.RtfId]].ToString() });
+                        data.AddRange(items.ToArray());
+                        legend.data.AddRange(items.Select(n => n.name));
+                    }
                 }
                 else
                 {
