@@ -81,7 +81,7 @@ namespace EsWeb.Models
             foreach ( String key in keyList )
             {
                 //以首个Key为First
-                if (keyList.Count == 1 && String.IsNullOrEmpty(key))
+                if (String.IsNullOrEmpty(key))
                 {
                     foreach (var node in nodeMap[key])
                     {
