@@ -314,6 +314,8 @@ namespace EsWeb.Models
                     var t = new MbFormTable();
                     t.SetTable(subTab.DtId, subTab.DtName, true);
                     confFld = this.GetMainTabConfFld(subTab.JoinCond, this.m_oQry20);
+                    cond = condDoc.CreateElement("filter");
+                    cond.SetAttribute("op", "and");
                     
                     // 定义子表各个字段
                     for (int j = 0; j < subTab.Flds.Count; j++)
@@ -370,7 +372,7 @@ namespace EsWeb.Models
                             t.Flds(ii).UiProp.Readonly = true;
                             if (t.Flds(ii).BaseType == CESEnum_BaseType.esBaseTypePic)
                             {
-                                urlPath = this.GetPicFldPath(rs.get_fields(ii).ToString());
+                                urlPath = this.GetPicFldPath(Convert.ToString(rs.get_fields(ii)));
                             }
 
                             string val = rs.get_fields(ii) == null ? "" : rs.get_fields(ii).ToString();
@@ -452,6 +454,10 @@ namespace EsWeb.Models
             catch (Exception e)
             {
                 this.SetErr("ESQry.OpenLink: " + e.Message, -1);
+                Hashtable errJson = new Hashtable();
+                errJson.Add("err", -1);
+                errJson.Add("msg", "ESQry.OpenLink: " + e.Message);
+                return errJson;
             }
 
             Hashtable json;
