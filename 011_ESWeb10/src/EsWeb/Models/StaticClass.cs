@@ -37,6 +37,7 @@ namespace EsWeb.Models
         public static Log log = new Log();                 //日志
          
         static private Dictionary<string,IWxHelper> m_hWxHelpers = new Dictionary<string,IWxHelper>();
+        static private readonly object m_oHelperLock = new object();
         static private WxApps m_oWxApps = new WxApps();
 
         //微信应用列表
@@ -258,9 +259,9 @@ namespace EsWeb.Models
         {
             try
             {
-                // A new dictionary replaces the old one instead of clearing it. A caller that
+                // A new dictionary is filled and then replaces the old one instead of clearing it. A caller that
                 // already holds the old instance keeps seeing the old keys.
-                m_hWebApiAppKeys = new Dictionary<string, string>();
+                var hAppKeys = new Dictionary<string, string>();
 
                 var oApps = new ESApplicationRepo();
                 var info = m_oStaticConn;
@@ -289,9 +290,9 @@ namespace EsWeb.Models
                             appKey = oSetting.AppKey;
                             // Empty keys are skipped. When several databases declare the same
                             // AppKey, the first database in the order returned by GetAll wins.
-                            if (!string.IsNullOrEmpty(appKey) && !m_hWebApiAppKeys.ContainsKey(appKey))
+                            if (!string.IsNullOrEmpty(appKey) && !hAppKeys.ContainsKey(appKey))
                             {
-                                m_hWebApiAppKeys.Add(appKey, app.Db);
+                                hAppKeys.Add(appKey, app.Db);
                             }
                         }
                     }
@@ -302,6 +303,7 @@ namespace EsWeb.Models
                     }
 
                 }
+                m_hWebApiAppKeys = hAppKeys;
 
             }
             catch (Exception Ex)
@@ -327,11 +329,12 @@ namespace EsWeb.Models
             }
             // The key is checked again after the reload. An empty result means either an empty key
             // or a key still unknown after reloading.
-            if(!m_hWebApiAppKeys.ContainsKey(appKey))
+            string db;
+            if(!m_hWebApiAppKeys.TryGetValue(appKey, out db))
             {
                 return "";
             }
-            return m_hWebApiAppKeys[appKey];
+            return db;
             
         }
 
@@ -394,16 +397,19 @@ namespace EsWeb.Models
             // stays cached.
             string key = oWxMp.WxAppId + oWxMp.WxAppSecret;
 
-            if (m_hWxMpHelpers.ContainsKey(key))
+            lock (m_oHelperLock)
             {
-                return m_hWxMpHelpers[key];
+                if (m_hWxMpHelpers.ContainsKey(key))
+                {
+                    return m_hWxMpHelpers[key];
+                }
+                var oHelper = new WxHelper();
+                oHelper.InitMp(corpId, secret);
+
+                m_hWxMpHelpers.Add(key, oHelper);
+
+                return oHelper;
             }
-            var oHelper = new WxHelper();
-            oHelper.InitMp(corpId, secret);
-
-            m_hWxMpHelpers.Add(key, oHelper);
-
-            return oHelper;
         }
         public static WxApiCaller GetWxMpCaller(string wxAccount)
         {
@@ -424,13 +430,16 @@ namespace EsWeb.Models
             // those reuses the cached caller.
             string key = oWxMp.WxAppId + oWxMp.WxAppSecret;
 
-            if (m_hWxMpCallers.ContainsKey(key))
+            lock (m_oHelperLock)
             {
-                return m_hWxMpCallers[key];
+                if (m_hWxMpCallers.ContainsKey(key))
+                {
+                    return m_hWxMpCallers[key];
+                }
+                var oHelper = new WxApiCaller(oWxMp.WxAppId, oWxMp.WxAppSecret, oWxMp.Token, oWxMp.EncodingAESKey);
+                m_hWxMpCallers.Add(key, oHelper);
+                return oHelper;
             }
-            var oHelper = new WxApiCaller(oWxMp.WxAppId, oWxMp.WxAppSecret, oWxMp.Token, oWxMp.EncodingAESKey);
-            m_hWxMpCallers.Add(key, oHelper);
-            return oHelper;
         }
 
 
@@ -562,19 +571,22 @@ namespace EsWeb.Models
             // the admin secret keeps returning the helper built with the old one.
             string key = corpId + secret;
 
-            if (m_hWxHelpers.ContainsKey(key))
+            lock (m_oHelperLock)
             {
-                return m_hWxHelpers[key];
+                if (m_hWxHelpers.ContainsKey(key))
+                {
+                    return m_hWxHelpers[key];
+                }
+                var oHelper = new WxHelper();
+                // Both Init overloads are applied to the same helper: the first with the credentials
+                // and agent id, the second with the token and AES key for callback messages.
+                oHelper.Init(corpId, secrets, agentId);
+                oHelper.Init(oApp.Token, oApp.EncodingAESKey, corpId);
+
+                m_hWxHelpers.Add(key, oHelper);
+
+                return oHelper;
             }
-            var oHelper = new WxHelper();
-            // Both Init overloads are applied to the same helper: the first with the credentials
-            // and agent id, the second with the token and AES key for callback messages.
-            oHelper.Init(corpId, secrets, agentId);
-            oHelper.Init(oApp.Token, oApp.EncodingAESKey, corpId);
-
-            m_hWxHelpers.Add(key, oHelper);
-
-            return oHelper;
         }
 
         /// <summary>
@@ -623,16 +635,19 @@ namespace EsWeb.Models
             // secret reuses the cached helper.
             string key = corpId + secret;
 
-            if (m_hDingHelpers.ContainsKey(key))
+            lock (m_oHelperLock)
             {
-                return m_hDingHelpers[key];
+                if (m_hDingHelpers.ContainsKey(key))
+                {
+                    return m_hDingHelpers[key];
+                }
+                var oHelper = new DingHelper();
+                oHelper.Init(corpId, secret, agentId, agentKey);
+
+                m_hDingHelpers.Add(key, oHelper);
+
+                return oHelper;
             }
-            var oHelper = new DingHelper();
-            oHelper.Init(corpId, secret, agentId, agentKey);
-
-            m_hDingHelpers.Add(key, oHelper);
-
-            return oHelper;
         }
 
 
@@ -678,16 +693,19 @@ namespace EsWeb.Models
 
             string key = fsAppId + appSecret;
 
-            if (m_hFsHelpers.ContainsKey(key))
+            lock (m_oHelperLock)
             {
-                return m_hFsHelpers[key];
+                if (m_hFsHelpers.ContainsKey(key))
+                {
+                    return m_hFsHelpers[key];
+                }
+                var oHelper = new FsHelper();
+                oHelper.Init(fsAppId, appSecret);
+
+                m_hFsHelpers.Add(key, oHelper);
+
+                return oHelper;
             }
-            var oHelper = new FsHelper();
-            oHelper.Init(fsAppId, appSecret);
-
-            m_hFsHelpers.Add(key, oHelper);
-
-            return oHelper;
         }
 
         public static void AddForm(MbForm fm, HttpSessionStateBase ses)
