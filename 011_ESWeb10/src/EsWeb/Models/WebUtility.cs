@@ -515,7 +515,7 @@ namespace EsWeb.Models
         //而且如果删除，会有递归错误。
         //可以通过重写 sessionid 这个  值来实现
 
-        string cookieDbPath = context.Response.Cookies["qz_db"].Path;
+        string cookieDbPath = context.Response.Cookies.AllKeys.Contains("qz_db") ? context.Response.Cookies["qz_db"].Path : "/";
 
         string strSameSite = "";
         switch (sameSite) {
@@ -554,7 +554,7 @@ namespace EsWeb.Models
     /// </summary>
     public static void SetCookieSameSite(EsWeb.Controllers.BaseController controller, SameSiteMode sameSite = SameSiteMode.None)
     {
-        string cookieDbPath = controller.ControllerContext.HttpContext.Response.Cookies["qz_db"].Path;
+        string cookieDbPath = controller.ControllerContext.HttpContext.Response.Cookies.AllKeys.Contains("qz_db") ? controller.ControllerContext.HttpContext.Response.Cookies["qz_db"].Path : "/";
 
         string strSameSite = "";
         switch (sameSite)
