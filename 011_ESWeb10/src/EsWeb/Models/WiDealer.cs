@@ -194,24 +194,29 @@ namespace EsWeb.Models
                 rtFld.StdType = qry.GetFldValue<int>("StdType", i);
                 rtFld.StdId = qry.GetFldValue<int>("StdId", i);
                 rtFld.StdName = qry.GetFldValue<string>("StdName", i);
+                rtFld.SpecialBaseType = (CESEnum_SpecialBaseType)qry.GetFldValue<int>("SpecialBaseType", i);
                 //设置输入类型
                 rtFld.UiProp.Init((int)rtFld.SpecialBaseType, this._GetInputDsTypeFromStdType(rtFld.StdType), rtFld.StdName, 0);
                 //其它属性的设置
                 rtFld.Required = (bool)tables.Item(dtName).Fields.Item(rtFld.FldName).NotNull;
                 ft.AddField(rtFld);
             }
-            //添加默认一行   
-            ft.AddRow();
-            //初始化默认时等于系统变量的字段值
-            foreach (RtFld fld in ft.Flds().Where(x => x.StdType == 1))//具有系统变量的字段
+            foreach (IESFormTable oneFt in this.m_oDts.Values)
             {
-                // The call sits inside the loop, but it reads the database only on the first
-                // field. After that the m_bGotSysVar flag returns early.
-                this._GetSysVar();
-                if (this.m_hSysVar.ContainsKey(fld.StdId))
+                ft = oneFt;
+                //添加默认一行   
+                ft.AddRow();
+                //初始化默认时等于系统变量的字段值
+                foreach (RtFld fld in ft.Flds().Where(x => x.StdType == 1))//具有系统变量的字段
                 {
-                    // The value is written into row 0, the row just added.
-                    ft.SetFldValue(this.m_hSysVar[fld.StdId], fld.RtfId, 0);
+                    // The call sits inside the loop, but it reads the database only on the first
+                    // field. After that the m_bGotSysVar flag returns early.
+                    this._GetSysVar();
+                    if (this.m_hSysVar.ContainsKey(fld.StdId))
+                    {
+                        // The value is written into row 0, the row just added.
+                        ft.SetFldValue(this.m_hSysVar[fld.StdId], fld.RtfId, 0);
+                    }
                 }
             }
 
