@@ -182,6 +182,7 @@ namespace EsWeb.Models
 
                 TmpNoticeT.NoticeType = TmpNoticeF.NoticeType;
                 TmpNoticeT.NoticeTitle = TmpNoticeF.NoticeTitle;
+                string spec = TmpNoticeF.NoticeSpec;
 
                 //判断Notice中的FldId，在当前环节中是否有效
                 for (int j = 0; j < taskf.Flds.Count; j++)
@@ -201,13 +202,13 @@ namespace EsWeb.Models
                     if (!found)
                     {
                         string temstr = "T" + tmpFldf.RttId + ".F" + tmpFldf.RtfId;
-                        // Rewrites the source notice text itself, not the copy.
-                        TmpNoticeF.NoticeSpec = TmpNoticeF.NoticeSpec.Replace(temstr, "");  //清空掉退信内容中的该字段值
-                        TmpNoticeF.NoticeTitle = TmpNoticeF.NoticeSpec.Replace(temstr, "");  //清空掉退信内容中的该字段值
+                        // Rewrites the copy's text, not the source notice.
+                        spec = spec.Replace(temstr, "");  //清空掉退信内容中的该字段值
+                        TmpNoticeT.NoticeTitle = TmpNoticeT.NoticeTitle.Replace(temstr, "");  //清空掉退信内容中的该字段值
                     }
                 }
                 // Taken after the placeholders have been removed.
-                TmpNoticeT.NoticeSpec = TmpNoticeF.NoticeSpec;
+                TmpNoticeT.NoticeSpec = spec;
                 taskt.Notices.Add(TmpNoticeT);
             }
         }
@@ -376,10 +377,9 @@ namespace EsWeb.Models
                 {
                     tkAuhtt.Scopes.Add(tempAutht);
                 }
-                // Assigned on every pass through the loop; if there are no scopes, Roles is never
-                // copied.
-                tkAuhtt.Roles = tkAuhtf.Roles;
             }
+            // Assigned once after the loop, so roles are copied even when there are no scopes.
+            tkAuhtt.Roles = tkAuhtf.Roles;
         }
 
         /// <summary>
