@@ -329,14 +329,14 @@ namespace EsWeb.Models
             switch (wxMsg.Content)
             {
                 case "1":
-                    // The sender is passed as both the recipient and the sender of the reply.
-                    ret = this.ReturnTextMsg("回复：" + wxMsg.Content + "\n  你好", openId, wxMsg.FromUserName);
+                    // The sender is the recipient of the reply; the account that received the message is its sender.
+                    ret = this.ReturnTextMsg("回复：" + wxMsg.Content + "\n  你好", openId, wxMsg.ToUserName);
                     break;
                 case "2":
                     ret = this.ReturnMaterialMsg(openId);
                     break;
                 default:
-                    ret = this.ReturnTextMsg("输入如下内容：\n1: 返回文字消息\n2: 返回图文消息\n", openId, wxMsg.FromUserName);
+                    ret = this.ReturnTextMsg("输入如下内容：\n1: 返回文字消息\n2: 返回图文消息\n", openId, wxMsg.ToUserName);
                     break;
             }
 
