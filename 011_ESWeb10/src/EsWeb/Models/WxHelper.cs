@@ -137,10 +137,9 @@ namespace EsWeb.Models
                     }
                     else
                     {
-                        // A nonzero errcode is only logged and still ends in return true, so
-                        // callers may go on with a stale or empty token.
                         StateManager.log.log("WxHelper.GetAccessToken出错，Errcode:" + ((object)oJson["errcode"]).ToString()
                             + ", ErrMsg:" + ((object)oJson["errmsg"]).ToString());
+                        return false;
                     }
                 }
                 else
@@ -150,8 +149,6 @@ namespace EsWeb.Models
                     m_dAccessTokenExpire = DateTime.Now.AddSeconds(expire);
                 }
                 
-                // Also reached after an error reply, so true does not prove a valid token is
-                // cached.
                 return true;
 
                 
@@ -193,9 +190,9 @@ namespace EsWeb.Models
                 {
                     StateManager.log.log("WxHelper.GetAdminAccessToken出错，Errcode:" + ((object)oJson["errcode"]).ToString()
                         + ", ErrMsg:" + ((object)oJson["errmsg"]).ToString());
+                    return false;
                 }
 
-                // As with GetAccessToken, an errcode failure is logged but true is still returned.
                 return true;
             }
             catch (Exception ex)
@@ -283,8 +280,7 @@ namespace EsWeb.Models
 
         public string GetUserId(string code)
         {
-            // Exceptions are not caught here, so a malformed reply or a missing UserId field
-            // reaches the caller.
+            // Exceptions are not caught here, so a malformed reply reaches the caller.
             if (!GetAccessToken())
                 return "";
 
@@ -308,8 +304,8 @@ namespace EsWeb.Models
                 return "";
             }
 
-            // The field name is case-sensitive here: UserId, not userid.
-            string userId = ((object)oJson["UserId"]).ToString();
+            // The field name is case-sensitive here: UserId, not userid. A reply without it returns "".
+            string userId = oJson["UserId"]?.ToString() ?? "";
 
             return userId;
         }
@@ -360,7 +356,17 @@ namespace EsWeb.Models
             errcode = 0;
             errmsg = "";
 
-            JObject oJson = JObject.Parse(result);
+            JObject oJson;
+            try
+            {
+                oJson = JObject.Parse(result);
+            }
+            catch (Exception)
+            {
+                errcode = -1;
+                errmsg = result;
+                return;
+            }
 
             // A reply with no errcode field is treated as failure: code -1 and the whole raw reply
             // as the message.
@@ -413,10 +419,10 @@ namespace EsWeb.Models
 
             doc.LoadXml(sMsg);
             XmlNode root = doc.FirstChild;
+            msg.MsgType = root["MsgType"].InnerText;
 
             #region 公众号解析数据包
-            // MsgType is never filled from the XML in this method, so this branch runs only if
-            // WxMessage's constructor sets MsgType to "event".
+            // MsgType is read from the XML above, so this branch runs for event messages.
             if (msg.MsgType == "event") //公众号的
             {
                 msg.Event = root["Event"].InnerText;
@@ -525,7 +531,11 @@ namespace EsWeb.Models
 
             string result = WebUtility.GetData(ref this.m_err, url);
 
-            // A null or empty reply makes Parse throw, and this method has no catch.
+            // An empty reply returns false before parsing.
+            if (string.IsNullOrEmpty(result))
+            {
+                return false;
+            }
             JObject oJson = JObject.Parse(result);
 
             int errcode = (int)oJson["errcode"];
