@@ -124,6 +124,7 @@ namespace ObmeNix.Models
                 else
                 {
                     // 內層功能選單
+                    sb.Append("{");
                     _AddKeyValuePair(sb, "name", item.Name);
                     _AddKey(sb, "sub_button");
                     sb.Append("[");
@@ -145,6 +146,7 @@ namespace ObmeNix.Models
                     }
 
                     sb.Append("]");
+                    sb.Append("}");
                 }
 
                 if (isFirst)

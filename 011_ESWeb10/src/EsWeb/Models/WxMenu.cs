@@ -184,6 +184,7 @@ namespace EsWeb.Models
                 else
                 {
                     //有子菜单的情况
+                    sb.Append("{");
                     this._AddKeyValuePair(sb, "name", item.Name);   //上级菜单名称
 
                     this._AddKey(sb, "sub_button");  //子菜单
@@ -200,6 +201,7 @@ namespace EsWeb.Models
                             subfirst = false;
                     }
                     sb.Append("]");
+                    sb.Append("}");
                 }
 
                 if (first)
