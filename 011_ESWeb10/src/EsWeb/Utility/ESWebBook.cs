@@ -446,7 +446,10 @@ namespace EsWeb.Utility
                              + SqlHelper.AddSquareBrackets(mainRtTable.Name, esm.dba.DBMSType) + " as main where " + whereJoinStr + ")";
                         }
 
-                        insertSql = insertSql + " where " + whereStr;
+                        if (whereStr.Length > 0)
+                        {
+                            insertSql = insertSql + " where " + whereStr;
+                        }
                         try
                         {
 
@@ -472,7 +475,15 @@ namespace EsWeb.Utility
                                 }
 
                                 esm.dba.BeginTrans();
-                                esm.dba.ExecSql(ref createSql, cesp);
+                                if (j == num)
+                                {
+                                    esm.dba.ExecSql(ref createSql, cesp);
+                                }
+                                else
+                                {
+                                    var clearSql = "delete from " + SqlHelper.AddSquareBrackets(tmpTableName, esm.dba.DBMSType);
+                                    esm.dba.ExecSql(ref clearSql, cesp);
+                                }
                                 if (tmpTable.RecordNum > 0)
                                 {
                                     if (!tmpTable.Add2DB())
@@ -499,7 +510,7 @@ namespace EsWeb.Utility
                                         {
                                             if (f.BaseType == CESEnum_BaseType.BT_TEXT && f.L > 0)
                                             {
-                                                for (int ri = j - tmpTable.RecordNum - 1; ri < j; ri++)
+                                                for (int ri = j - tmpTable.RecordNum; ri < j; ri++)
                                                 {
                                                     var colName = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
                                                     var v = table.Rows[ri][colName]; // 初始化时主动用 别名 
@@ -662,7 +673,7 @@ namespace EsWeb.Utility
                             // id. For example, "x12" gives 12.
                             var fldId = int.Parse(Pubfunc.getNodeAttr(fieldE, "id", "").Substring(1));
                             var fld = subTxTT.Fields.ItemById(fldId);
-                            table.Columns.Add(fld.Name);
+                            table.Columns.Add(string.IsNullOrEmpty(fld.Alias) ? fld.Name : fld.Alias);
                         }
                     }
                     var dataR = table.NewRow();
@@ -696,7 +707,7 @@ namespace EsWeb.Utility
                                 v = 0;
                             }
                         }
-                        dataR[fld.Name] = v;
+                        dataR[string.IsNullOrEmpty(fld.Alias) ? fld.Name : fld.Alias] = v;
                     }
                     table.Rows.Add(dataR);
                 }

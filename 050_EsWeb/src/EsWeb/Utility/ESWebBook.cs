@@ -500,7 +500,7 @@ namespace EsWeb.Utility
                                 on += " and main.excelserverrcid Is null";
                                 where += (where.Length > 0 ? " and " : "") + " exists (select 1 from " + SqlHelper.AddSquareBrackets(main.Name, esm.dba.DBMSType) + " as main where " + on + ")";
                             }
-                            insertSql += " where " + where;
+                            if (where.Length > 0) insertSql += " where " + where;
                             int i = 0;
                             try
                             {
@@ -522,10 +522,12 @@ namespace EsWeb.Utility
                                         // row index 0 is stored as 1.
                                         tempTable.SetFldValue("ExcelServerRn", i + 1, j);
                                     }
-                                    // Each batch creates the temp table, fills it and copies it
-                                    // into the form table inside one transaction.
+                                    // The first batch creates the temp table and later ones empty
+                                    // it; each fills it and copies it into the form table inside
+                                    // one transaction.
                                     esm.dba.BeginTrans();
-                                    esm.dba.ExecSql(ref sql, p1);
+                                    string createOrClear = i <= 5000 ? sql : "delete from " + SqlHelper.AddSquareBrackets(tempTableName, esm.dba.DBMSType);
+                                    esm.dba.ExecSql(ref createOrClear, p1);
                                     if (tempTable.RecordNum > 0 && !tempTable.Add2DB(-1, "", false, -1, false, true))
                                     {
                                         pushErr_(tempTable.ErrInfo.ErrNumber, string.Format(error, "InitData", db, rtId, tempTable.ErrInfo.ErrDescription));
@@ -548,7 +550,7 @@ namespace EsWeb.Utility
                                             {
                                                 if (f.BaseType == CESEnum_BaseType.esBaseTypeNText && f.L > 0)
                                                 {
-                                                    for (int index = i - tempTable.RecordNum - 1 ; index < i; index++)
+                                                    for (int index = i - tempTable.RecordNum; index < i; index++)
                                                     {
                                                         string fn = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
                                                         string sv = tempData.Rows[index][fn].ToString();
@@ -707,7 +709,8 @@ namespace EsWeb.Utility
                                 // Field ids carry a one-character prefix, for example "q1317830",
                                 // which is dropped before the rest is parsed as the numeric id.
                                 int fldId = int.Parse(f.getNodeAttr("id", "").Substring(1));
-                                var colName = tblObj.Fields.ItemById(fldId).Name;
+                                var colFld = tblObj.Fields.ItemById(fldId);
+                                var colName = string.IsNullOrEmpty(colFld.Alias) ? colFld.Name : colFld.Alias;
                                 tbl.Columns.Add(colName);
                             }
                         }
@@ -736,7 +739,7 @@ namespace EsWeb.Utility
                                     v = 0;
                                 }
                             }
-                            row[rtf.Name] = v;
+                            row[string.IsNullOrEmpty(rtf.Alias) ? rtf.Name : rtf.Alias] = v;
                             
                         }
                         tbl.Rows.Add(row);
