@@ -533,7 +533,7 @@ Partial Public Class ESFormat
         End If
 
         Select Case fmt
-            Case "yyyy", "yy", "mm", "dd", "ss", "hh", "MM"
+            Case "yyyy", "yy", "mm", "dd", "ss", "MM"
                 Return time.ToString(fmt)
             Case "hh"
                 Return time.ToString(fmt.ToUpper)
@@ -608,12 +608,12 @@ Partial Public Class ESFormat
                 Next
                 ' Longer tokens come before their prefixes, so "mmmm" is taken whole before "mm"
                 ' or "m" can match inside it.
-                Dim sTps() As String = {"mmmmm", "mmmm", "mmm", "mm", "m", "ss", "s", _
+                Dim sTps() As String = {"am/pm", "mmmmm", "mmmm", "mmm", "mm", "m", "ss", "s", _
                                         "dddd", "ddd", "dd", "d", "yyyy", "yy", _
                                         "hh", "h", "ss", "s", _
                                         ".000", ".00", ".0", _
                                         "aaaa", "aaa", _
-                                        "上午/下午", "AM/PM", "am/pm", "A/P", "a/p", "MM", "M"}
+                                        "上午/下午", "AM/PM", "A/P", "a/p", "MM", "M"}
 
                 Dim s1 As String = sOK
                 Dim list As New SortedList(Of Integer, String)
@@ -701,18 +701,16 @@ Partial Public Class ESFormat
                 Next
 
                 ' With an AM/PM marker the hour is shown on a 12-hour clock: 15:00 becomes "03"
-                ' for hh and "3" for h.
+                ' for hh and "3" for h, and noon and midnight both show 12.
                 If d.ContainsKey(CStr(res.ResourceManager.GetObject("S00269"))) OrElse
                     d.ContainsKey("AM/PM") OrElse
                     d.ContainsKey("am/pm") OrElse
                     d.ContainsKey("A/P") OrElse d.ContainsKey("a/p") Then
-                    If d.ContainsKey("hh") AndAlso
-                        CInt(d("hh")) >= 12 Then
-                        d("hh") = (CInt(d("hh")) - 12).ToString("00")
+                    If d.ContainsKey("hh") Then
+                        d("hh") = ((CInt(d("hh")) + 11) Mod 12 + 1).ToString("00")
                     End If
-                    If d.ContainsKey("h") AndAlso
-                        CInt(d("h")) >= 12 Then
-                        d("h") = (CInt(d("h")) - 12).ToString
+                    If d.ContainsKey("h") Then
+                        d("h") = ((CInt(d("h")) + 11) Mod 12 + 1).ToString
                     End If
                 End If
 

@@ -472,7 +472,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 r += nx[int.Parse(digit[i].ToString())];
                 if (hasUnit)
-                    r += nt[iLen - i];
+                    r += nt[iLen - 1 - i];
             }
 
             // For values 10–19, the leading "one" digit is dropped before "ten", so the result
@@ -516,7 +516,7 @@ namespace EsWeb.Utility.ESWebCore
                     // Doubling the letter and parsing drops the leading zero ("07" becomes 7).
                     // This avoids a single-letter ToString, which .NET treats as a standard format
                     // ("d" is the short date).
-                    int value = int.Parse(time.ToString(fmt + fmt));
+                    int value = int.Parse(time.ToString(fmt == "h" ? "HH" : fmt + fmt));
                     return value.ToString();
                 case "ddd":
                 case "dddd":
@@ -625,8 +625,8 @@ namespace EsWeb.Utility.ESWebCore
 
                         //输入日期字符串中，需要替换的格式列表
                         //切忌顺序不能随便调换，替换必须从长到短 如m是最短的,yyyy是被候选替换的最长的
-                        string[] arrFmt = new string[] { "mmmmm", "mmmm", "mmm", "mm", "m", "ss", "s", "dddd", "ddd", "dd", "d", "yyyy", "yy", "hh", "h", "ss", "s",
-                        ".000", ".00", ".0", "aaaa", "aaa", "上午/下午", "AM/PM", "am/pm", "A/P", "a/p", "MM", "M"};
+                        string[] arrFmt = new string[] { "am/pm", "mmmmm", "mmmm", "mmm", "mm", "m", "ss", "s", "dddd", "ddd", "dd", "d", "yyyy", "yy", "hh", "h", "ss", "s",
+                        ".000", ".00", ".0", "aaaa", "aaa", "上午/下午", "AM/PM", "A/P", "a/p", "MM", "M"};
 
                         string t = colorFmt;
                         SortedList<int, string> dicItems = new SortedList<int, string>();
@@ -722,10 +722,10 @@ namespace EsWeb.Utility.ESWebCore
                             // An AM/PM marker anywhere in the format switches hours to 12-hour
                             // form. For example, "hh" of "13" becomes "01", and "h" of 15 becomes
                             // "3".
-                            if (dicResult.ContainsKey("hh") && int.Parse(dicResult["hh"]) >= 12)
-                                dicResult["hh"] = (int.Parse(dicResult["hh"]) - 12).ToString("00");
-                            if (dicResult.ContainsKey("h") && int.Parse(dicResult["h"]) >= 12)
-                                dicResult["h"] = (int.Parse(dicResult["h"]) - 12).ToString();
+                            if (dicResult.ContainsKey("hh"))
+                                dicResult["hh"] = ((int.Parse(dicResult["hh"]) + 11) % 12 + 1).ToString("00");
+                            if (dicResult.ContainsKey("h"))
+                                dicResult["h"] = ((int.Parse(dicResult["h"]) + 11) % 12 + 1).ToString();
                         }
 
                         //如果iDbnum==1，则表示要转换为中文短日期格式：如2004-2-10转换为[二○○四]]年[二]月[十]日      如：二○○四年二月十日
