@@ -5,16 +5,16 @@ Namespace ESWeb10.ESWeb10
 
 ''' <summary>
 ''' Renders chart elements from a report template into PNG files with MS Chart. The error text and
-''' the cached format and template are shared by all callers and persist between calls.
+''' the cached format and template are kept per thread and persist between its calls.
 ''' </summary>
 Public Class EsMsChart
-    Shared m_oEsFormat As esFormat
-    Shared m_oTpRoot As Xml.XmlElement
+    <ThreadStatic> Shared m_oEsFormat As esFormat
+    <ThreadStatic> Shared m_oTpRoot As Xml.XmlElement
 
     ''' <summary>
     ''' Cleared at the start of every ExportChartImages call. It holds the text of the last failure.
     ''' </summary>
-    Public Shared m_sErr As String = ""
+    <ThreadStatic> Public Shared m_sErr As String = ""
     ''' <summary>
     ''' Filled once on first use by InitOwCType.
     ''' </summary>
@@ -278,7 +278,7 @@ Public Class EsMsChart
         oDataLabelNode = seriesNode.ParentNode.ParentNode.SelectSingleNode("ChartGroups")
         ' ChartGroups sits under the chart element, two levels above the series element.
         If oDataLabelNode IsNot Nothing Then
-            ExportChartGroup(serial, oDataLabelNode, seriesNode.ParentNode, idx, seriesCount)
+            ExportChartGroup(serial, oDataLabelNode, seriesNode.ParentNode, idx, seriesCount, totalChartType)
         End If
 
         ' This runs last so a Border element replaces the 2.25 pt line width set above. Without a
@@ -330,7 +330,7 @@ Public Class EsMsChart
     End Function
     Private Shared Sub ExportChartGroup(seri As Web.UI.DataVisualization.Charting.Series, ByVal chartGroupsRoot As Xml.XmlElement _
                                         , seriesParentNode As Xml.XmlElement _
-                                        , ByVal idx As Integer, ByVal seriesCount As Integer)
+                                        , ByVal idx As Integer, ByVal seriesCount As Integer, ByVal totalChartType As Integer)
         Dim oChartGroupNode As Xml.XmlElement
 
         If IsPieOrDoughnutChart(seri.ChartType) Then
@@ -369,6 +369,11 @@ Public Class EsMsChart
             ' PointWidth is n / (n + GapWidth / 100), times n. Example: 2 series with GapWidth 150
             ' give 2 / 3.5 = 0.571 per series, so 1.143 in all.
             Dim itemIdx As Integer = seriesParentNode.SelectNodes("series[@ChartType=" & Excel.XlChartType.xlColumnClustered & " or @ChartType=" & Excel.XlChartType.xlCylinderColClustered & " or @ChartType=" & Excel.XlChartType.xlConeColClustered & " or @ChartType=" & Excel.XlChartType.xlPyramidColClustered & " or @ChartType=" & Excel.XlChartType.xlBarClustered & " or @ChartType=" & Excel.XlChartType.xl3DBarClustered & " or @ChartType=" & Excel.XlChartType.xlCylinderBarClustered & " or @ChartType=" & Excel.XlChartType.xlConeBarClustered & " or @ChartType=" & Excel.XlChartType.xlPyramidBarClustered & "]").Count
+            ' Series without their own ChartType take a clustered chart-level type and are counted too.
+            If Array.IndexOf({Excel.XlChartType.xlColumnClustered, Excel.XlChartType.xlCylinderColClustered, Excel.XlChartType.xlConeColClustered,
+                Excel.XlChartType.xlPyramidColClustered, Excel.XlChartType.xlBarClustered, Excel.XlChartType.xl3DBarClustered,
+                Excel.XlChartType.xlCylinderBarClustered, Excel.XlChartType.xlConeBarClustered, Excel.XlChartType.xlPyramidBarClustered},
+                CType(totalChartType, Excel.XlChartType)) >= 0 Then itemIdx += seriesParentNode.SelectNodes("series[not(@ChartType)]").Count
             dwith = 1 / (itemIdx + GetXmlAttrInt(oChartGroupNode, "GapWidth", 150) / 100)
             seri("PointWidth") = dwith * itemIdx
         End If

@@ -32,9 +32,12 @@ namespace EsWeb.Utility.ESWebCore
     {
         private static Dictionary<owcChartType, XlChartType> m_hOwcChartTypes = new Dictionary<owcChartType, XlChartType>();
        
+        [ThreadStatic]
         private static ESFormat m_oEsFormat;
+        [ThreadStatic]
         private static XmlElement m_oTpRoot;
 
+        [ThreadStatic]
         public static string m_sErr = "";
 
         private static System.Resources.ResourceManager mRm = Resources.res.ResourceManager;
@@ -43,8 +46,8 @@ namespace EsWeb.Utility.ESWebCore
         public static bool ExportChartImages(XmlElement ChartsNode,
             List<List<List<cell>>> arrTotal, ESFormat esFormat, XmlElement tpRoot)
         {
-            // The format and template root are kept in static fields and reused by getValues. A
-            // null argument keeps the values from the previous call instead of clearing them.
+            // The format and template root are kept in thread-static fields and reused by getValues. A
+            // null argument keeps the values from the previous call on this thread instead of clearing them.
             if (esFormat != null)
             {
                 m_oEsFormat = esFormat;
@@ -54,7 +57,7 @@ namespace EsWeb.Utility.ESWebCore
                 m_oTpRoot = tpRoot;
             }
 
-            // m_sErr is static and shared, so it is reset before each batch. Callers read it only
+            // m_sErr is kept per thread, and it is reset before each batch. Callers read it only
             // after a false return.
             m_sErr = "";
             // An empty or missing charts node counts as success with nothing to draw.
@@ -488,7 +491,7 @@ namespace EsWeb.Utility.ESWebCore
             oNode = seriesNode.ParentNode.ParentNode.SelectSingleNode("ChartGroups") as XmlElement;
             if (oNode != null)
             {
-                ExportChartGroup(seri, oNode, seriesNode.ParentNode as XmlElement, idx, seriesCount);
+                ExportChartGroup(seri, oNode, seriesNode.ParentNode as XmlElement, idx, seriesCount, totalChartType);
             }
 
             // This applies last, so a series Border overrides border settings made earlier for the
@@ -551,7 +554,7 @@ namespace EsWeb.Utility.ESWebCore
         /// <param name="chartGroupsRoot"></param>
         /// <param name="idx"></param>
         /// <param name="seriesCount"></param>
-        private static void ExportChartGroup(Series seri, XmlElement chartGroupsRoot, XmlElement seriesParentNode, int idx, int seriesCount)
+        private static void ExportChartGroup(Series seri, XmlElement chartGroupsRoot, XmlElement seriesParentNode, int idx, int seriesCount, int totalChartType)
         {
             XmlElement eleChartGroup;
             if (IsPieOrDoughnutChart(seri.ChartType))
@@ -619,7 +622,7 @@ namespace EsWeb.Utility.ESWebCore
 
 
                 // Counts the sibling series drawn as clustered column or bar types. Series that
-                // take the chart-level type without their own ChartType attribute are not counted.
+                // take a clustered chart-level type without their own ChartType attribute are counted too.
                 int iSameTypeSeriesCount = seriesParentNode.SelectNodes(@"series[@ChartType="
                     + (int)XlChartType.xlColumnClustered + " or @ChartType="
                     + (int)XlChartType.xlCylinderColClustered + " or @ChartType="
@@ -631,6 +634,13 @@ namespace EsWeb.Utility.ESWebCore
                     + (int)XlChartType.xlConeBarClustered + " or @ChartType="
                     + (int)XlChartType.xlPyramidBarClustered
                     + "]").Count;
+                if (Array.IndexOf(new XlChartType[] { XlChartType.xlColumnClustered, XlChartType.xlCylinderColClustered,
+                    XlChartType.xlConeColClustered, XlChartType.xlPyramidColClustered, XlChartType.xlBarClustered,
+                    XlChartType.xl3DBarClustered, XlChartType.xlCylinderBarClustered, XlChartType.xlConeBarClustered,
+                    XlChartType.xlPyramidBarClustered }, (XlChartType)totalChartType) >= 0)
+                {
+                    iSameTypeSeriesCount += seriesParentNode.SelectNodes("series[not(@ChartType)]").Count;
+                }
                 // Mirrors Excel's GapWidth, a percentage of one bar width. Example: 2 clustered
                 // series with GapWidth 150 give 1 / (2 + 1.5) ≈ 0.286 per bar.
                 columnWidth = 1 / (iSameTypeSeriesCount + Util.GetXmlAttrInt(eleChartGroup, "GapWidth", 150) / 100.0);
@@ -728,9 +738,9 @@ namespace EsWeb.Utility.ESWebCore
             {
                 Color foreColor = Color.Black;
                 Font dataLabelFont = ExportFont(node, out foreColor);
-                // When ShowValue is off the label colour is set to transparent, which hides value
-                // text that IsValueShownAsLabel would still draw.
-                if (!Util.GetXmlAttrBool(node, "ShowValue"))
+                // When ShowValue is off and no other label part is chosen, the label colour is set
+                // to transparent, which hides value text that IsValueShownAsLabel would still draw.
+                if (!Util.GetXmlAttrBool(node, "ShowValue") && string.IsNullOrEmpty(sDataLabel))
                 {//不显示时，设置文字颜色为透明
                     foreColor = Color.Transparent;
                 }
