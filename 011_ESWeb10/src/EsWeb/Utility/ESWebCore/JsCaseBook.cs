@@ -641,6 +641,7 @@ namespace EsWeb.Utility.ESWebCore
                {
                   if (!xl_2_localDb_1(t))
                   {
+                     m_oDba.RollbackTrans();
                      return false;
                   }
                }
@@ -650,6 +651,7 @@ namespace EsWeb.Utility.ESWebCore
                   {
                      if (!xl_2_localDb_nx(t, "", hasMatchRng, rngLimit, false))
                      {
+                        m_oDba.RollbackTrans();
                         return false;
                      }
                   }
