@@ -613,7 +613,7 @@ namespace EsWeb.Utility.ESWebCore
 
             }
 
-            var ret1 = MakeResult(hasOp, expanded, ret);
+            var ret1 = MakeResult(expanded, hasOp, ret);
             if (chartRt != null && chartRt.Count > 0) //如果有图表要重新导出的
                 ret1 = Util.Mixin(ret1, new { chartUrl = chartRt }); //局部刷新的时候同样以后台为准
 
