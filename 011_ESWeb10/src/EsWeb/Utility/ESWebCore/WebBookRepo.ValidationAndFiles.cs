@@ -205,7 +205,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 }
             }
-            if (m_oSignRcs.Count > 0)
+            if (m_oSignRcs != null && m_oSignRcs.Count > 0)
             {
                 cESM cesm = new cESM();
                 var sr_ = new ESSignRcRepo();
@@ -381,6 +381,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 return;
             }
+            bool rolledBack = false;
             try
             {
                 if (localDba == null)
@@ -409,10 +410,14 @@ namespace EsWeb.Utility.ESWebCore
             catch (Exception)
             {
                 localDba.RollbackTrans();
+                rolledBack = true;
             }
             finally
             {
-                localDba.CommitTrans();
+                if (!rolledBack)
+                {
+                    localDba.CommitTrans();
+                }
             }
         }
 
