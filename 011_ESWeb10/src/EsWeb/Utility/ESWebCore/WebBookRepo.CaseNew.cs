@@ -631,6 +631,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 if (bFlag)
                     m_oLocalDba.RollbackTrans();
+                throw;
             }
 
         }
