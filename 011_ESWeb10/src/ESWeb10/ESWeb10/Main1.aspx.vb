@@ -346,7 +346,8 @@ Partial Public Class Main1
         Dim xPath As String
         xPath = "t[@sh=" & CStr(CDbl(txtCurSheet.Value) + 1) & " and @s=" & IIf(insertAt = "r", CESEnum_TabStyle.sumCol, CESEnum_TabStyle.sumRow) & " and (" & _
             "(@" & insertAt & "1<=" & r1 & " and " & r1 & "<=@" & insertAt & "2) or " & _
-            "(@" & insertAt & "1<=" & r2 & " and " & r2 & "<=@" & insertAt & "2)) ]"
+            "(@" & insertAt & "1<=" & r2 & " and " & r2 & "<=@" & insertAt & "2) or " & _
+            "(" & r1 & "<=@" & insertAt & "1 and @" & insertAt & "2<=" & r2 & ")) ]"
 
         Dim oTsElmt As XmlElement
         oTsElmt = Me.moBaseBook.moTsNode.SelectSingleNode(xPath)

@@ -912,9 +912,9 @@ namespace EsWeb.Utility.ESWebCore
             for (r = 0; r <= (r2 - r1); r++)
             {
                 i = r1 + r;
-                // Stops when the merge would run past the last row. Because this compares 1-based
-                // i with Count, the last row itself is also never covered.
-                if (i >= rows.Count)
+                // Stops when the merge would run past the last row; i is 1-based, so the last row
+                // itself is still covered.
+                if (i > rows.Count)
                 {
                     return;
                 }
@@ -928,7 +928,7 @@ namespace EsWeb.Utility.ESWebCore
                     //原单元格，无需设置
 
                     c = c1 + j;
-                    if (c >= cols.Count)
+                    if (c > cols.Count)
                     {
                         break;
                     }
@@ -1025,11 +1025,11 @@ namespace EsWeb.Utility.ESWebCore
             // For example baseRC 4 and delNum 3 give rows 4 to 6.
             int r2 = baseRC + delNum - 1;
 
-            // Only the two ends of the range are checked against a table's span, so a table lying
-            // wholly between r1 and r2 does not match. Style 3 is checked for row deletion and 2
+            // A table matches when either end of the range falls in its span or when it lies
+            // wholly between r1 and r2. Style 3 is checked for row deletion and 2
             // for columns.
             string strSql =
-                "t[@sh={0} and @s={1} and ((@{2}1<={3} and {3}<=@{2}2) or (@{2}1<={4} and {4}<=@{2}2)) ]";
+                "t[@sh={0} and @s={1} and ((@{2}1<={3} and {3}<=@{2}2) or (@{2}1<={4} and {4}<=@{2}2) or ({3}<=@{2}1 and @{2}2<={4})) ]";
             strSql = string.Format(strSql, sh + 1, (insertAt == "r") ? 3 : 2, insertAt, r1, r2);
 
             XmlNode oNode = moTsNode.SelectSingleNode(strSql);
