@@ -58,7 +58,7 @@ Partial Public Class BaseBook
                     strR &= (r + rc).ToString()
                 Next
                 colSpan = cc.Item("colSpan")
-                colMCount = colSpan - PubWeb.getProp(p, "mc", 0) - delNum
+                colMCount = colSpan - PubWeb.getProp(p, "mc", 0) - delNum - 1
                 colSpan = colSpan - delNum
                 If colSpan > 1 Then
                     cc.Item("colSpan") = colSpan

@@ -220,7 +220,7 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     cell cloneCell = Util.Clone(cobj);
                     if (insertFlag)
-                        cloneCell.mergedC = cloneCell.mergedC + i;
+                        cloneCell.mergedC = (Util.IntVal(cloneCell.mergedC) + i).ToString();
                     lcell.InsertCell(baseCol, cloneCell);
                 }
                 row++;
@@ -568,7 +568,7 @@ namespace EsWeb.Utility.ESWebCore
                             {
                                 for (int k = 0; k <= cs; k++)
                                 {
-                                    arrTab[baseRC + delNum + j][i + k].mergedR = (Util.IntVal(c.mergedR) - delNum).ToString();
+                                    arrTab[baseRC + delNum + j][i + k].mergedR = (Util.IntVal(arrTab[baseRC + delNum + j][i + k].mergedR) - delNum).ToString();
                                 }
                             }
                         }
@@ -663,9 +663,9 @@ namespace EsWeb.Utility.ESWebCore
                             preCol.Add(row + j);
                         }
                         int cs = Util.IntVal(upCe.colSpan);
-                        // Unlike the row case, no extra 1 is subtracted here, so columns after the
-                        // deletion are counted as cs - mergedC - delNum.
-                        int mergedTail = cs - Util.IntVal(c.mergedC) - delNum;
+                        // As in the row case, columns after the deletion are counted as
+                        // cs - mergedC - delNum - 1.
+                        int mergedTail = cs - Util.IntVal(c.mergedC) - delNum - 1;
                         upCe.colSpan = (cs -= delNum) <= 1 ? null : cs.ToString();
                         if (mergedTail > 0)
                         {
