@@ -157,7 +157,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 iR = r - ConvertHelper.ToInt32(oCell.mergedR);
                 oSrcCell = arrTab[iR][c - ConvertHelper.ToInt32(oCell.mergedC)];
-                if (string.IsNullOrWhiteSpace(oCell.colSpan))
+                if (string.IsNullOrWhiteSpace(oSrcCell.colSpan))
                 {
                     return false;
                 }
