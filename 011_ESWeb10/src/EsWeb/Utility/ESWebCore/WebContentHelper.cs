@@ -1338,15 +1338,15 @@ namespace EsWeb.Utility.ESWebCore
             else
             {
                 int insertLen = -n;
-                // Unlike the row version, the column delete updates carry no flag, so each
-                // statement sees the results of the ones before it. The order of the statements
-                // below therefore matters.
-                strSql = "update wc_fm_pa set c1_pc=c1_pc+{0},c2_pc=c2_pc+{0} where sh_pc={1} and kk=? and c1_pc>{3}";
+                // Only the first column delete update sets the flag, so the later statements
+                // see the results of the ones before it. The order of the statements below
+                // therefore matters.
+                strSql = "update wc_fm_pa set c1_pc=c1_pc+{0},c2_pc=c2_pc+{0},flag=1 where sh_pc={1} and kk=? and c1_pc>{3} and (flag is null or flag=0)";
                 sql = string.Format(strSql, n, sh, kk, c + insertLen);
                 m_oDba.ExecSql(ref sql, pKk);
 
                 //如果r:r+n
-                strSql = "update wc_fm_pa set c1_pc=c1_pc-(c1_pc-{0}),c2_pc=c2_pc+{1} where sh_pc={2} and kk=? and c1_pc>{4} and c1_pc<={5} and c2_pc>{5}";
+                strSql = "update wc_fm_pa set c1_pc=c1_pc-(c1_pc-{0}),c2_pc=c2_pc+{1} where sh_pc={2} and kk=? and c1_pc>{4} and c1_pc<={5} and c2_pc>{5} and (flag is null or flag=0)";
                 sql = string.Format(strSql, c + 1, n, sh, kk, c, c + insertLen);
                 m_oDba.ExecSql(ref sql, pKk);
                 //如果r去掉区域以下
@@ -1356,6 +1356,9 @@ namespace EsWeb.Utility.ESWebCore
                 //如果n在r去掉区域内
                 strSql = "update wc_fm_pa set c2_pc=c2_pc-(c2_pc-{0}) where sh_pc={1} and kk=? and c1_pc<={3} and c2_pc>{3} and c2_pc<{4}";
                 sql = string.Format(strSql, c, sh, kk, c, c + insertLen);
+                m_oDba.ExecSql(ref sql, pKk);
+
+                sql = "update wc_fm_pa set flag=0 where kk=? and flag=1";
                 m_oDba.ExecSql(ref sql, pKk);
             }
             strSql = "update wc_fm_pa set c1_pa=c1_pc where kk=? and not (c1_pa like '0%' or c1_pa like '+%' or c1_pa like '-%')";
@@ -2633,9 +2636,9 @@ namespace EsWeb.Utility.ESWebCore
                     else
                     {
                         // The surviving part is re-anchored at oldR2+1, and its end is then
-                        // computed from that new start minus n.
+                        // moved back by n from its old end.
                         e.SetAttribute(insertAt + "1", (oldR2 + 1).ToString());
-                        e.SetAttribute(insertAt + "2", (int.Parse(e.GetAttribute(insertAt + "1")) - insertRowNum).ToString());
+                        e.SetAttribute(insertAt + "2", (int.Parse(e.GetAttribute(insertAt + "2")) - insertRowNum).ToString());
                         if (int.Parse(e.GetAttribute(insertAt + "2")) <= int.Parse(e.GetAttribute(insertAt + "1")))
                         {
                             e.RemoveAttribute(insertAt + "2");
