@@ -428,7 +428,7 @@ Namespace ESWeb10.ESWeb10
                     ' Single-record tables are always saved. Multi-record tables are saved only
                     ' when detailTabs is empty or names their LocalName.
                     If String.IsNullOrEmpty(detailTabs) OrElse f_itemExists(t.LocalName, detailTabs, ",") Then
-                        If Not xl_2_localDb_nx(t, "", hasMatchRng, rngLimit, False) Then Return False
+                        If Not xl_2_localDb_nx(t, "", hasMatchRng, rngLimit, False) Then m_oDba.RollbackTrans() : Return False
                     End If
                 End If
             Next

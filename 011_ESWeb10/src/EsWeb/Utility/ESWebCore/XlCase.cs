@@ -91,6 +91,7 @@ namespace EsWeb.Utility.ESWebCore
 
                             if (!xl_2_localDb_nx(t, "", hasMatchRng, rngLimit, false))
                             {
+                                m_oDba.RollbackTrans();
                                 return xl_2_localDb_bak;
                             }
                         }
