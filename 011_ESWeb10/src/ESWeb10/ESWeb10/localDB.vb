@@ -57,6 +57,7 @@ Partial Public Class localDB
                 vtNode = root.SelectSingleNode("d")
             End If
             If vtNode Is Nothing Then
+                conn.CommitTrans()
                 Return
             End If
             For Each oTNode In vtNode.ChildNodes

@@ -284,9 +284,9 @@ namespace EsWeb.Utility.ESWebCore
                 }
 
                 var oDataRNode = odata;
-                // With no "d" element nothing is imported, and this return also leaves the open
-                // transaction without commit or rollback.
-                if (oDataRNode == null) return;
+                // With no "d" element nothing is imported; the open transaction is committed
+                // before returning.
+                if (oDataRNode == null) { conn.CommitTrans(); return; }
                 foreach (XmlElement node in oDataRNode.ChildNodes)
                 {
 
@@ -298,10 +298,9 @@ namespace EsWeb.Utility.ESWebCore
                     if (t == null) continue;
                     if (t.Style == CESEnum_TabStyle.byRow)
                     {
-                        // An empty first child ends the whole import, not just this table: the
-                        // remaining tables are skipped and the transaction is neither committed
-                        // nor rolled back here.
-                        if (node.FirstChild.ChildNodes.Count == 0) return;
+                        // An empty first child skips only this table; the remaining tables are
+                        // still imported.
+                        if (node.FirstChild.ChildNodes.Count == 0) continue;
 
                         RcXml2LocalDB_1(conn, t, (XmlElement)node.FirstChild, kk, onSaveByXl, attrs);
                     }
