@@ -119,7 +119,7 @@ namespace EsWeb.Utility
                 },
                 (dummy, acts) =>
                 {
-                    acts.Add(act);
+                    lock (acts) acts.Add(act);
                     return acts;
                 });
         }
@@ -134,8 +134,12 @@ namespace EsWeb.Utility
             List<Action> acts = null;
             if (_saveToSes.TryGetValue(id, out acts))
             {
-                var l = acts.ToList();
-                acts.Clear();
+                List<Action> l;
+                lock (acts)
+                {
+                    l = acts.ToList();
+                    acts.Clear();
+                }
                 foreach (var act in l) act();
             }
 
@@ -304,12 +308,12 @@ namespace EsWeb.Utility
         }
 
         /// <summary>
-        /// Parts are joined with "/" and added directly, e.g. "/" with ("Home","Index") gives
-        /// "/Home/Index".
+        /// Parts are joined with "/" and added after a single "/", e.g. "/" with ("Home","Index") gives
+        /// "/Home/Index"; with no parts the application path is returned as it is.
         /// </summary>
         public static string ApplicationPath(this HttpRequestBase request, params string[] parts)
         {
-            return request.ApplicationPath + String.Join("/", parts);
+            return parts.Length == 0 ? request.ApplicationPath : request.ApplicationPath.TrimEnd('/') + "/" + String.Join("/", parts);
         }
 
         public static bool ContainsKey(this NameValueCollection form, string name)
