@@ -93,6 +93,7 @@ Partial Public Class Appfunc_currentMsg
     Private Sub GetMessageFromServer()
         Try
             Dim remindAccept As String = ""
+            Dim decoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
             ' remindAccept carries the unfinished tail of earlier reads, so a message split across
             ' reads is joined. A Receive of 0 bytes means the server closed the link. Any
             ' exception ends the loop and releases the socket.
@@ -112,7 +113,8 @@ Partial Public Class Appfunc_currentMsg
                     Exit While
                 End If
 
-                Dim recmsg As String = System.Text.Encoding.UTF8.GetString(Recbuffer, 0, intRec)
+                Dim chars(System.Text.Encoding.UTF8.GetMaxCharCount(intRec) - 1) As Char
+                Dim recmsg As String = New String(chars, 0, decoder.GetChars(Recbuffer, 0, intRec, chars, 0))
                 remindAccept += recmsg
                 remindAccept = UnPack(remindAccept)
             End While

@@ -64,6 +64,7 @@ namespace EsWeb.Utility.Im
                 // Holds text across reads because one message can arrive split over several
                 // Receive calls.
                 string readstr = "";
+                var decoder = Encoding.UTF8.GetDecoder();
                 while (true)
                 {
                     var buff = new byte[4096];
@@ -71,7 +72,9 @@ namespace EsWeb.Utility.Im
                     // A zero-byte read means the server closed the connection, so the loop ends.
                     if (count == 0)
                         break;   //关闭连接
-                    readstr += Encoding.UTF8.GetString(buff, 0, count);
+                    var chars = new char[Encoding.UTF8.GetMaxCharCount(count)];
+                    int charCount = decoder.GetChars(buff, 0, count, chars, 0);
+                    readstr += new string(chars, 0, charCount);
                     readstr = UnPack(readstr);
                 }
 
