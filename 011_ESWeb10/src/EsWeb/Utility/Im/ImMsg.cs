@@ -97,7 +97,7 @@ namespace EsWeb.Utility.Im
             if (!string.IsNullOrEmpty(sesId))
             {
                 retval.Append("/").Append(sesId);
-                if (string.IsNullOrEmpty(ip))
+                if (!string.IsNullOrEmpty(ip))
                 {
                     retval.Append(":").Append(ip).Append(":").Append(localPort);
                 }
