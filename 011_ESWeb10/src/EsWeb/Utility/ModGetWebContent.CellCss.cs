@@ -134,9 +134,9 @@ namespace EsWeb.Utility
                                 // format that contains a single quote makes the expression
                                 // invalid, and the exception is caught below.
                                 XmlNode theNumStNode = ifstsNode.SelectSingleNode("st[@nf='" + c.NumberFormat + "']") as XmlElement;
-                                // contains() matches substrings, so field 1 also matches a "flds"
-                                // list that holds 12.
-                                XmlNode stNode = ifstsNode.SelectSingleNode("st[contains(@flds,'" + iFld + "')]") as XmlElement;
+                                // The "flds" list is wrapped in commas so only a whole field id
+                                // matches.
+                                XmlNode stNode = ifstsNode.SelectSingleNode("st[contains(concat(',',@flds,','),'," + iFld + ",')]") as XmlElement;
 
                                 // A format node is added when no node yet lists this field, or
                                 // when one does but no node has this number format.
@@ -260,6 +260,13 @@ namespace EsWeb.Utility
             oFmNode.SetAttribute("txt1", sFormula);
         }
 
+        private static string f_xpathLiteral(string v)
+        {
+            if (!v.Contains("'")) return "'" + v + "'";
+            if (!v.Contains("\"")) return "\"" + v + "\"";
+            return "concat('" + v.Replace("'", "',\"'\",'") + "')";
+        }
+
         /// <summary>
         /// Loads s as the workbook XML, then adds hidden state, sheet attributes and background to
         /// each "sh" node whose "n" matches a worksheet name. Empty input leaves bkNode untouched.
@@ -290,9 +297,8 @@ namespace EsWeb.Utility
                     {
                         continue;
                     }
-                    // The sheet name is inserted into the XPath unescaped. A name containing a
-                    // quote throws, and the catch ends processing of all remaining sheets.
-                    XmlNode shNode2 = bkNode.SelectSingleNode("sh[@n='" + shName + "']");
+                    // The sheet name is inserted into the XPath as a quoted literal.
+                    XmlNode shNode2 = bkNode.SelectSingleNode("sh[@n=" + f_xpathLiteral(shName) + "]");
                     if (shNode2 != null)
                     {
                         if (sht.Visibility != WorksheetVisibility.Visible)
@@ -918,8 +924,11 @@ namespace EsWeb.Utility
                     }
                 }
             }
+            LineStyleType oldTop = oBorders[BordersLineType.EdgeTop].LineStyle, oldBottom = oBorders[BordersLineType.EdgeBottom].LineStyle,
+                oldLeft = oBorders[BordersLineType.EdgeLeft].LineStyle, oldRight = oBorders[BordersLineType.EdgeRight].LineStyle;
             IBorder itemTop = oBorders[BordersLineType.EdgeTop];
-            // These assignments write the condition's styles onto the cell's own border objects.
+            // These assignments write the condition's styles onto the cell's own border objects;
+            // the original styles are put back once the key is built.
             // Each edge is overwritten only when both the bottom border and that edge are set in
             // the condition.
             if (useBy == 1)
@@ -982,6 +991,13 @@ namespace EsWeb.Utility
             s = s + f_getCellBorder(itemRight, ref oBordersNode, ref errMsg) + " ";
             s = s + f_getCellBorder(itemDiagDown, ref oBordersNode, ref errMsg) + " ";
             s = s + f_getCellBorder(itemDiagUp, ref oBordersNode, ref errMsg);
+            if (useBy == 1)
+            {
+                itemTop.LineStyle = oldTop;
+                itemBottom.LineStyle = oldBottom;
+                itemLeft.LineStyle = oldLeft;
+                itemRight.LineStyle = oldRight;
+            }
             return s;
         }
         #endregion 单元格的边框
