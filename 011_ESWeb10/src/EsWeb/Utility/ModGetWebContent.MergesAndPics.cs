@@ -16,7 +16,8 @@ namespace EsWeb.Utility
         /// <summary>
         /// Emits one "fm" element per formula cell in the area given by f's r1/c1/r2/c2, with its
         /// R1C1 text, the range it fills and the references found by fs_getSpec. Any exception ends
-        /// the scan silently, so fsNode may hold only the cells processed before the failure.
+        /// the scan and its message is put in errMsg, so fsNode may hold only the cells processed
+        /// before the failure.
         /// </summary>
         private void f_getFormula_fld(Worksheet sh, XmlElement f, int iTStyle, ref XmlElement fsNode, ref string errMsg)
         {
@@ -85,10 +86,10 @@ namespace EsWeb.Utility
                                 pa.SetAttribute("r1", ri.ToString());
                                 pa.SetAttribute("c1", cj.ToString());
                                 // For row fill the range is stretched to the last row of the
-                                // cell's range, so a merged formula cell reports its full height;
-                                // otherwise it covers just the one cell.
-                                pa.SetAttribute("r2", (sFillFlag == "r" ? (((z).Row) + (z.Rows.Count()) - 1).ToString() : ri.ToString()));
-                                pa.SetAttribute("c2", (sFillFlag == "c" ? (((z).Column) + (z.Columns.Count()) - 1).ToString() : cj.ToString()));
+                                // cell's merge area, so a merged formula cell reports its full
+                                // height; column fill likewise reports its full width.
+                                pa.SetAttribute("r2", (sFillFlag == "r" ? (z.MergeArea != null ? ((z.MergeArea).Row) + (z.MergeArea.Rows.Count()) - 1 : ri).ToString() : ri.ToString()));
+                                pa.SetAttribute("c2", (sFillFlag == "c" ? (z.MergeArea != null ? ((z.MergeArea).Column) + (z.MergeArea.Columns.Count()) - 1 : cj).ToString() : cj.ToString()));
 
                                 pasNode = moXML.CreateElement("pas");
                                 oItem.AppendChild(pasNode);
@@ -111,8 +112,9 @@ namespace EsWeb.Utility
                 }
 
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                errMsg = ex.Message;
             }
         }
 
@@ -270,7 +272,7 @@ namespace EsWeb.Utility
                 l3 = Util.GetAttributeInt(pasNode, "c1", 0);
                 l4 = Util.GetAttributeInt(pasNode, "c2", 0);
                 sh1 = Util.GetAttributeInt(pasNode, "sh", 0);
-                sh = c.Worksheet;
+                sh = (sh1 > 0 ? m_oXl.Worksheets[sh1 - 1] : c.Worksheet);
                 XmlElement in1 = rcNode.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" + pasNode.GetAttribute("i") + "']") as XmlElement;
                 oldpa = in1.GetAttribute(flag + "1").ToString();
                 newpa = in1.GetAttribute(flag + "2").ToString();
