@@ -73,11 +73,14 @@ namespace Spire.Xls.Charts
         public bool HasAxisTitle { get; set; }
         public bool HasMajorGridLines { get; set; }
         public bool HasMinorGridLines { get; set; }
+        public bool IsAutoMajor { get; set; }
         public bool IsAutoMax { get; set; }
         public bool IsAutoMin { get; set; }
         public int MajorTickMark { get; set; }
         public double MajorUnit { get; set; }
         public int MajorUnitScale { get; set; }
+        public double MaxValue { get; set; }
+        public double MinValue { get; set; }
         public int MinorTickMark { get; set; }
         public double MinorUnit { get; set; }
         public int MinorUnitScale { get; set; }

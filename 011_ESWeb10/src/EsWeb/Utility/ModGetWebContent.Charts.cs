@@ -44,7 +44,7 @@ namespace EsWeb.Utility
             {
                 sHtmlColor = getHTMLColor(oChart.ChartArea.Fill.ForeColor);
             }
-            if (sHtmlColor == "#FFFFFF")
+            if (sHtmlColor != "#FFFFFF")
             {
                 chartNode.SetAttribute("bgColorPlot", sHtmlColor);
             }
@@ -246,16 +246,16 @@ namespace EsWeb.Utility
             Util.SetAttribute(axisNode, "CrossesAt", (int)axisObj.CrossesAt);
             Util.SetAttribute(axisNode, "HasMajorGridlines", (axisObj.HasMajorGridLines == false ? 0 : 1));
             Util.SetAttribute(axisNode, "HasMinorGridlines", (axisObj.HasMinorGridLines == false ? 0 : 1));
-            Util.SetAttribute(axisNode, "MajorUnitIsAuto", (axisObj.BaseUnitIsAuto == false ? 0 : 1));
+            Util.SetAttribute(axisNode, "MajorUnitIsAuto", (axisObj.IsAutoMajor == false ? 0 : 1));
             Util.SetAttribute(axisNode, "MajorUnit", (int)axisObj.MajorUnit);
             Util.SetAttribute(axisNode, "MajorTickMark", (int)axisObj.MajorTickMark);
             Util.SetAttribute(axisNode, "MajorUnitScale", (int)axisObj.MajorUnitScale);
             Util.SetAttribute(axisNode, "MinorUnit", (int)axisObj.MinorUnit);
             Util.SetAttribute(axisNode, "MinorTickMark", (int)axisObj.MinorTickMark);
             Util.SetAttribute(axisNode, "MinorUnitScale", (int)axisObj.MinorUnitScale);
-            Util.SetAttribute(axisNode, "MaximumScale", (int)axisObj.MajorUnitScale);
+            Util.SetAttribute(axisNode, "MaximumScale", (int)axisObj.MaxValue);
             Util.SetAttribute(axisNode, "MaximumScaleIsAuto", (axisObj.IsAutoMax == false ? 0 : 1));
-            Util.SetAttribute(axisNode, "MinimumScale", (int)axisObj.MinorUnitScale);
+            Util.SetAttribute(axisNode, "MinimumScale", (int)axisObj.MinValue);
             Util.SetAttribute(axisNode, "MinimumScaleIsAuto", (axisObj.IsAutoMin == false ? 0 : 1));
             Util.SetAttribute(axisNode, "ScaleType", (int)axisObj.AxisType);
             Util.SetAttribute(axisNode, "TickLabelPosition", (int)axisObj.TickLabelPosition);
