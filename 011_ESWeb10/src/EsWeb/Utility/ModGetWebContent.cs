@@ -112,7 +112,7 @@ namespace EsWeb.Utility
 		                                                     	{ExcelChartType.Line_Markers_Stacked_100, XlChartType.xlLIneMarkersStacked100},
 		                                                     	{ExcelChartType.Line_Stacked, XlChartType.xlLineStacked},
 		                                                     	{ExcelChartType.Line_Stacked_100, XlChartType.xlLineStacked100},
-		                                                     	{ExcelChartType.Pie, XlChartType.xlDoughnut},
+		                                                     	{ExcelChartType.Pie, XlChartType.xlPie},
 		                                                     	{ExcelChartType.Pie_3D, XlChartType.xlPie},
 		                                                     	{ExcelChartType.Pie_Of_Bar, XlChartType.xlBarOfPie},
 		                                                     	{ExcelChartType.Scatter_Connected_By_Line, XlChartType.xlXYScatterSmoothNoMarkers},
