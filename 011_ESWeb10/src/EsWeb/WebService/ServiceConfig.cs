@@ -94,7 +94,16 @@ namespace EsWeb.WebService
         {
             if (e.Name == "WebServiceConfig.config")
             {
-                LoadConfig(e.FullPath);
+                try
+                {
+                    LoadConfig(e.FullPath);
+                }
+                catch (IOException)
+                {
+                }
+                catch (XmlException)
+                {
+                }
             }
 
         }
