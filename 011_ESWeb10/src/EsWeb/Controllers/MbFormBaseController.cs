@@ -110,11 +110,15 @@ namespace EsWeb.Controllers
             // advanced items just once, while the list is still empty.
             if (lst.Count() > 0 && inventory.Items.Count == 0 )
             {
-                // This only proceeds when ItemAdvs is null or empty. When it is null, the Add
-                // calls below throw, so the loop can only fill a list that already exists.
+                // This only proceeds when ItemAdvs is null or empty. When it is null, a new list
+                // is created first so the loop below can fill it.
                 bool dbColum = inventory.ItemAdvs == null || inventory.ItemAdvs.Count == 0;
                 if (dbColum)
                 {
+                    if (inventory.ItemAdvs == null)
+                    {
+                        inventory.ItemAdvs = new List<MbInventoryItemAdv>();
+                    }
                     //一个rtId由一个fieldId组成
                     Dictionary<int, int> dicForQueryOneFld = new Dictionary<int, int>();
                     foreach (ESRtTable rt in tableList)
