@@ -163,7 +163,7 @@ Public Class Number
         Dim vChar As Integer = 0 ' idx for value
 
         Dim rv As String = ""
-        Dim isNeg As Boolean = val(val.Length - 1) = "-" ' Checks for "-" at the end
+        Dim isNeg As Boolean = val.Length > 0 AndAlso val(val.Length - 1) = "-" ' Checks for "-" at the end
 
         ' Strips the dash at the end
         If isNeg Then
@@ -243,6 +243,7 @@ Public Class Number
         ' Keeps ldigits+rdigits significant digits, rounded: "123.45" gives "123".
         mynum = Math.Round(CDbl(Regex.Replace(tv.Replace(".", ""), "(\d{" & ldigits + rdigits & "})(.*)", "$1.$2"))).ToString("F0")
 
+        Dim carry As Integer = IIf(mynum.Length > ldigits + rdigits, 1, 0)
         If mynum.Length >= ldigits Then
             mynum = mynum.Substring(0, ldigits) & "." & mynum.Substring(ldigits)
         Else
@@ -254,6 +255,7 @@ Public Class Number
         If exp < 0 Then
             exp += 1
         End If
+        exp += carry
         rv.l = IIf(val < 0, "-", "") + mynum.Substring(0, mynum.IndexOf(".")).PadLeft(ldigits, "0")
         rv.r = mynum.Substring(mynum.IndexOf(".") + 1)
         If exp < 0 Then

@@ -341,7 +341,7 @@ namespace EsWeb.Utility.ESWebCore
             int index = 0;
             string ret = "";
             // A minus sign is expected last because the integer part arrives reversed.
-            bool neg = val[val.Length - 1] == '-';
+            bool neg = val.Length > 0 && val[val.Length - 1] == '-';
             if (neg)
             {
                 val = val.Substring(0, val.Length - 1);
@@ -432,6 +432,7 @@ namespace EsWeb.Utility.ESWebCore
             // Keeps ldigits+rdigits significant digits and rounds the remainder away as a
             // fraction.
             string dg = Math.Round(double.Parse(Regex.Replace(sciDigits.Replace(".", ""), "(\\d{" + (ldigits + rdigits) + "})(.*)", "$1.$2"))).ToString("F0");
+            int carry = (dg.Length > ldigits + rdigits) ? 1 : 0;
             if (dg.Length >= ldigits)
             {
                 // When rounding adds a digit, the extra one is moved to the right of the point
@@ -450,6 +451,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 exp++;
             }
+            exp += carry;
             // Mantissa integer part is zero-padded to the pattern width after any sign.
             rValue.l = (((val < 0) ? "-" : "") + dg.Substring(0, dg.IndexOf(".")).PadLeft(ldigits, '0'));
             rValue.r = dg.Substring(dg.IndexOf(".") + 1);
