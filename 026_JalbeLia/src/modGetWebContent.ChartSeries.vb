@@ -384,9 +384,9 @@ L1:
         End While
 
         ' The token ends just before the character that stopped the scan. That character goes to
-        ' sMise2, or "" when the scan ran past the end.
-        sSection = Mid(s, iNewP, iPosi - iNewP - 1)
-        If iPosi - 1 > strLen Then
+        ' sMise2, or "" when no separator stopped the scan and the token runs to the end.
+        sSection = Mid(s, iNewP, If(bContinue, iPosi - iNewP - 1, iPosi - iNewP))
+        If Not bContinue Then
             sMise2 = ""
         Else
             sMise2 = Mid(s, iPosi - 1, 1)

@@ -289,9 +289,9 @@ namespace EsWeb.Utility
             }
             // The token excludes the separator. For s = "A1+B2" with iNewP = 1, the scan stops at
             // i = 4, giving "A1", sMise2 = "+" and iNewP = 4.
-            p1 = Microsoft.VisualBasic.Strings.Mid(s, iNewP, i - iNewP - 1);
+            p1 = Microsoft.VisualBasic.Strings.Mid(s, iNewP, OK ? i - iNewP - 1 : i - iNewP);
             // When the scan ran off the end of s, there is no separator and sMise2 is empty.
-            if (i - 1 > iMax)
+            if (!OK)
             {
                 sMise2 = "";
             }
