@@ -264,7 +264,7 @@ errProc:
         ' "e" last only sees what remains. Only nf is rewritten, so nfl keeps the era letters.
         nf = Replace(nf, "ggge", "yyyy")    '年月日
         nf = Replace(nf, "gge", "yyyy")     '年月
-        nf = Replace(nf, "e", "yyyy")       '年
+        nf = f_replaceEraOutsideBrackets(nf)       '年
                 
         ' A format that is already stored only gains the field id, so "3" becomes "3,7". The match
         ' needs both nf and nfl.
@@ -458,4 +458,19 @@ errorProc:  '输出错误
 
     End Function
 
+
+    ''' <summary>Replaces the era code "e" with "yyyy", leaving bracketed sections such as color tags untouched.</summary>
+    Private Function f_replaceEraOutsideBrackets(ByVal fmt As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        Dim depth As Integer = 0
+        For Each ch As Char In fmt
+            If ch = "["c Then
+                depth += 1
+            ElseIf ch = "]"c AndAlso depth > 0 Then
+                depth -= 1
+            End If
+            If ch = "e"c AndAlso depth = 0 Then sb.Append("yyyy") Else sb.Append(ch)
+        Next
+        Return sb.ToString()
+    End Function
 End Module

@@ -240,7 +240,7 @@ namespace EsWeb.Utility
                 // split "gge" and "ggge" and leave "gg" and "ggg" behind.
                 numFmt = Strings.Replace(numFmt, "ggge", "yyyy", 1, -1, CompareMethod.Binary);
                 numFmt = Strings.Replace(numFmt, "gge", "yyyy", 1, -1, CompareMethod.Binary);  //日本年号
-                numFmt = Strings.Replace(numFmt, "e", "yyyy", 1, -1, CompareMethod.Binary); //日本年号
+                numFmt = f_replaceEraOutsideBrackets(numFmt); //日本年号
 
                 #region 如果已有相同格式的st，则直接引用，而不是生成新的(20130301)
                 // Reuse needs an exact match of both the cleaned and the original format. The
@@ -428,6 +428,23 @@ namespace EsWeb.Utility
                 isDate = false;
             }
             return isDate;
+        }
+
+        /// <summary>
+        /// Replaces the era code "e" with "yyyy", leaving bracketed sections such as color tags untouched.
+        /// </summary>
+        private static string f_replaceEraOutsideBrackets(string fmt)
+        {
+            var sb = new System.Text.StringBuilder();
+            int depth = 0;
+            foreach (char ch in fmt)
+            {
+                if (ch == '[') depth++;
+                else if (ch == ']' && depth > 0) depth--;
+                if (ch == 'e' && depth == 0) sb.Append("yyyy");
+                else sb.Append(ch);
+            }
+            return sb.ToString();
         }
 
         /// <summary>
