@@ -24,6 +24,10 @@ namespace ESWindowsSecurity
                             if (("," + rule.RemoteAddresses + ",").Contains("," + ip_mask + ","))
                             {
                                 exists = true;
+                                if (rule.RemoteAddresses == ip_mask)
+                                {
+                                    return true;
+                                }
                                 // RemoveIP takes the same lock; Monitor locks are reentrant on one
                                 // thread, so this nested call does not deadlock.
                                 RemoveIP(remoteAddresses);
