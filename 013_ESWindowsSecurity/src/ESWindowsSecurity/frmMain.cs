@@ -132,6 +132,9 @@ namespace ESWindowsSecurity
             lvLogLogin.Columns.Add(ResourceExternal.LoadResString("R41", "内容")).Width = 500;
 
             //加入日志监听
+            eventLogSecurity.SynchronizingObject = this;
+            eventLogSystem.SynchronizingObject = this;
+            eventLogApplication.SynchronizingObject = this;
             eventLogSecurity.EntryWritten += EventLogSecurity_EntryWritten;
             eventLogSystem.EntryWritten += EventLogSystem_EntryWritten;
             eventLogApplication.EntryWritten += EventLogApplication_EntryWritten;
@@ -239,10 +242,10 @@ namespace ESWindowsSecurity
         private bool parseLogEntrySystem(EventLogEntry oLog, bool bold = false)
         {
             // An empty filter accepts every System entry; otherwise only whole ids listed in the
-            // box match, compared against InstanceId only.
+            // box match, compared against InstanceId or EventID.
             if (!string.IsNullOrEmpty(txtFilterEventIdDisk.Text))
             {
-                if (!("," + txtFilterEventIdDisk.Text + ",").Contains("," + oLog.InstanceId.ToString() + ","))
+                if (!("," + txtFilterEventIdDisk.Text + ",").Contains("," + oLog.InstanceId.ToString() + ",") && !("," + txtFilterEventIdDisk.Text + ",").Contains("," + oLog.EventID.ToString() + ","))
                 {
                     return false;
                 }
@@ -778,8 +781,12 @@ namespace ESWindowsSecurity
 
         private void frmMain_FormClosing(object sender, FormClosingEventArgs e)
         {
-            // Closing only hides the form to the tray; the process ends only through the tray
-            // menu's Exit.
+            // A user close only hides the form to the tray; the process ends through the tray
+            // menu's Exit or when Windows ends the session.
+            if (e.CloseReason != CloseReason.UserClosing)
+            {
+                return;
+            }
             e.Cancel = true;
             this.Hide();
             this.notifyHidden.Visible = true;
