@@ -254,21 +254,21 @@ namespace BriroDor.Models
                 for (int i = 0; i < orderItems.Length; i++)
                 {
                     string[] matches = orderItems[i].Split(' ');
-                    PubSet.AppItemToList(matches[0], strSqlOrderPart);
+                    strSqlOrderPart = PubSet.AppItemToList(matches[0], strSqlOrderPart);
                     if (matches.Length > 1)
                     {
                         if (matches[1].ToUpper().Contains("DESC"))
                         {
-                            PubSet.AppItemToList("asc", strSqlOrderPart, " ");
+                            strSqlOrderPart = PubSet.AppItemToList("DESC", strSqlOrderPart, " ");
                         }
                         else
                         {
-                            PubSet.AppItemToList("desc", strSqlOrderPart, " ");
+                            strSqlOrderPart = PubSet.AppItemToList("ASC", strSqlOrderPart, " ");
                         }
                     }
                     else
                     {
-                        PubSet.AppItemToList("desc", strSqlOrderPart, " ");
+                        strSqlOrderPart = PubSet.AppItemToList("ASC", strSqlOrderPart, " ");
                     }
                 }
             }
@@ -306,26 +306,25 @@ namespace BriroDor.Models
             }
 
 
-            bool srchDistinct = strPart1.ToUpper().Contains("DISTINCT");
+            bool srchDistinct = strPart2.ToUpper().StartsWith("SELECT DISTINCT ");
             if (srchDistinct)
             {
-                intPartBeginRowNo = strPart1.ToUpper().IndexOf("DISTINCT ");
-                strPart1 = strPart1.Substring(intPartBeginRowNo + 8);
-                strPart1 = "SELECT DISTINCT TOP " + strPart1;
+                intPartBeginRowNo = strPart2.ToUpper().IndexOf("DISTINCT ");
+                strPart2 = "SELECT" + strPart2.Substring(intPartBeginRowNo + 8);
+                strPart1 = strPart1 + "SELECT DISTINCT";
             }
             else
             {
-                strPart1 = strPart1.Substring(7);
-                strPart1 = "SELECT TOP " + strPart1;
+                strPart1 = strPart1 + "SELECT";
             }
 
             strPart2 = strPart2.Substring(6);
-            strPart2 = "WHERE RID_$$$$$ BETWEEN @stareRow AND @endRow" + strPart2;
+            strPart2 = " @stareRow" + strPart2;
 
             strResult = strPart1 + strPart2;
             if (intPageNo == 1)
             {
-                strResult = strResult.Replace("@stareRow", "1 AND " + intPageSize);
+                strResult = strResult.Replace("@stareRow", " TOP " + intPageSize);
                 if (strSqlOrderPart != "")
                 {
 
@@ -341,7 +340,8 @@ namespace BriroDor.Models
             string reverseOrderPart = "";
             if (strSqlOrderPart != "")
             {
-                reverseOrderPart = strSqlOrderPart.Replace("ASC", "");
+                // ASC turns into a lower-case desc first, so that the next Replace turns only DESC into ASC.
+                reverseOrderPart = strSqlOrderPart.Replace("ASC", "desc");
                 reverseOrderPart = reverseOrderPart.Replace("DESC", "ASC");
                 strSqlOrderPart = strSqlOrderPart.Replace("ASC", "");
                 strSqlOrderPart = strSqlOrderPart.Replace("DESC", "DESC");
@@ -393,10 +393,10 @@ namespace BriroDor.Models
                 numAddLine = numAddLine - intPageSize + 1;
             }
 
-            strResult = strResult + " OFFSET " + numAddLine;
+            strResult = strResult + " ORDER BY " + (strSqlOrderPart != "" ? strSqlOrderPart : "(SELECT NULL)") + " OFFSET " + (centeredInd ? 0 : numAddLine - 1) + " ROWS";
             if (centeredInd)
             {
-                strResult += " DESC";
+                strResult += " FETCH NEXT " + intPageSize + " ROWS ONLY";
             }
             return strResult;
         }
