@@ -163,6 +163,7 @@ namespace BriroDor.Models
                         string t1 = replyRule.ReplyContent;
                         foreach (EsWxReplyFill fd in replyRule.FillList)
                         {
+                            if (string.IsNullOrEmpty(fd.Expr)) continue;
                             t1 = t1.Replace("【" + fd.Name + "】", dr[fd.Name].ToString());
                         }
                         re1.Append(t1 + "@_@");
