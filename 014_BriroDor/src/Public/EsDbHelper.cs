@@ -33,7 +33,7 @@ namespace BriroDor.Public
             // them with their keywords, for example "Data Source=host".
             connStr = connStr.Replace("Data Source=(local)", dbServer)
                 .Replace("User ID=sa", userId)
-                .Replace("Password=12345678", decPwd);
+                .Replace("Password=12345678", "Password=" + decPwd);
         }
 
         /// <summary>
