@@ -141,7 +141,7 @@ namespace BriroDor.ValueObject
             string resultStr = "";
             foreach (EsWxQryFld FldItem in FldList)
             {
-                resultStr = resultStr + ",[" + FldItem.FldId.ToString();
+                resultStr = resultStr + "," + FldItem.FldId.ToString();
             }
 
             // Every item adds a leading comma, so cutting the first character leaves commas only
