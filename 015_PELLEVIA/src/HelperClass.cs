@@ -130,6 +130,7 @@ public class ImSocketClient
         try
         {
             string oldXml = "";
+            Decoder decoder = Encoding.UTF8.GetDecoder();
             while (true)
             {
                 byte[] arrData = new byte[1024 * 1024 * 2];
@@ -137,7 +138,9 @@ public class ImSocketClient
                 if (bytelength == 0)
                     break;//退出循环
 
-                string recceiveString = Encoding.UTF8.GetString(arrData, 0, bytelength);
+                char[] chars = new char[decoder.GetCharCount(arrData, 0, bytelength)];
+                int charLength = decoder.GetChars(arrData, 0, bytelength, chars, 0);
+                string recceiveString = new string(chars, 0, charLength);
                 oldXml += recceiveString;
                 oldXml = DealMsg(oldXml);
             }

@@ -170,6 +170,7 @@ public class cSocket
         Socket socketConnection = socketClient as Socket; //获取通信的Socket
         string sClientKey = socketConnection.RemoteEndPoint.ToString();
         string sData = "";
+        Decoder decoder = Encoding.UTF8.GetDecoder();
 
         while (true)
         {
@@ -182,7 +183,9 @@ public class cSocket
                 result = socketConnection.Receive(buffer);
                 if (result > 0)
                 {
-                    string mInStr = Encoding.UTF8.GetString(buffer, 0, result);
+                    char[] chars = new char[decoder.GetCharCount(buffer, 0, result)];
+                    int charLength = decoder.GetChars(buffer, 0, result, chars, 0);
+                    string mInStr = new string(chars, 0, charLength);
                     sData += mInStr;
                 }
                 else

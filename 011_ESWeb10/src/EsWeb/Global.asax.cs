@@ -240,6 +240,7 @@ namespace EsWeb
         private string RecMsg()
         {
             string str = "";
+            Decoder decoder = Encoding.UTF8.GetDecoder();
             try
             {
                 while (true)
@@ -250,7 +251,9 @@ namespace EsWeb
                     {
                         break;
                     }
-                    string strTmp = Encoding.UTF8.GetString(buffer, 0, len);
+                    char[] chars = new char[decoder.GetCharCount(buffer, 0, len)];
+                    int charLength = decoder.GetChars(buffer, 0, len, chars, 0);
+                    string strTmp = new string(chars, 0, charLength);
                     str += strTmp;
 
                     str = UnPack(str); //拆包

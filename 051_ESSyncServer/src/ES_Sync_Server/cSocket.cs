@@ -109,6 +109,7 @@ namespace ES_Sync_Server
             string clientKey = soc.RemoteEndPoint.ToString();
 
             string tmpMsg = "";
+            Decoder decoder = Encoding.UTF8.GetDecoder();
             byte[] data = null;
             int length = -1;
             while (true)
@@ -134,7 +135,9 @@ namespace ES_Sync_Server
 
                     break;
                 }
-                string strMsg = Encoding.UTF8.GetString(data, 0, length);
+                char[] chars = new char[decoder.GetCharCount(data, 0, length)];
+                int charLength = decoder.GetChars(data, 0, length, chars, 0);
+                string strMsg = new string(chars, 0, charLength);
 
                 tmpMsg += strMsg;
                 tmpMsg = UnPack(tmpMsg, clientKey);
