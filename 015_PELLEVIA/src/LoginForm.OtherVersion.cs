@@ -459,6 +459,11 @@ public class LoginForm : BaseForm
             errCode = ex.ErrorCode;
             return false;
         }
+        catch (DirectoryOperationException ex)
+        {
+            errCode = (int)ex.Response.ResultCode;
+            return false;
+        }
 
     }
 
@@ -629,8 +634,16 @@ public class LoginForm : BaseForm
         }
         else if (AppSession.User.UType == CESEnum_UserType.LDAP)
         {
-            if (!this.ValiLDAPUser(this.txtPwd.Text))
+            try
             {
+                if (!this.ValiLDAPUser(this.txtPwd.Text))
+                {
+                    return false;
+                }
+            }
+            catch (Exception ex)
+            {
+                MessageHelper.ShowExclamation(this, -1, ex.Message, "");
                 return false;
             }
         }
