@@ -264,6 +264,7 @@ public class LoginForm : BaseForm
         cESSysSetting oSysSetting = SysSettingRepo.GetOne();
         if(oSysSetting==null)
         {
+            this.Show();
             MessageHelper.ReportError(this, user.ErrNumber, "Error in Login 2:" + user.ErrDescription, "");
             return;
         }
@@ -465,6 +466,11 @@ public class LoginForm : BaseForm
             errcode = exp.ErrorCode;
             return false;
         }
+        catch (DirectoryOperationException exp)
+        {
+            errcode = (int)exp.Response.ResultCode;
+            return false;
+        }
 
     }
 
@@ -555,7 +561,7 @@ public class LoginForm : BaseForm
                 errmsg = "访问LDAP服务器出错：" + exp.Message;
             }
 
-            throw new Exception(errmsg);
+            return false;
         }
     }
     //定义处理客户端消息的委托

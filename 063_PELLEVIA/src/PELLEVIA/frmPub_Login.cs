@@ -283,6 +283,7 @@ namespace PELLEVIA
             cESSysSetting sys = sr.GetOne();
             if (sys == null)
             {
+                this.Show();
                 ErrorControl.EchoError(this, User.ErrNumber, "Error in Login 2:" + User.ErrDescription, "");
                 return;
             }
