@@ -146,19 +146,16 @@ namespace PELLEVIA
                                     OR (FromID = @ImId AND ToID = @SelfImId)
                                   ) ";
             CLDBCommon.cESParams param = new CLDBCommon.cESParams();
-            // Parameters are set by position to match the placeholders in query order: self, self,
-            // other, self, other, then optional date.
+            // Parameters are set by position, one per distinct placeholder in order of first use:
+            // self, other, then optional date.
             param.SetText( 0, "Global.g_imUser.ImId", selfId );
-            param.SetText( 1, "Global.g_imUser.ImId", selfId );
-            param.SetText( 2, "ImId", imId );
-            param.SetText( 3, "Global.g_imUser.ImId", selfId );
-            param.SetText( 4, "ImId", imId );
+            param.SetText( 1, "ImId", imId );
 
             // An empty date returns the whole conversation; otherwise only rows with exactly that
             // LogDate string.
             if( !string.IsNullOrEmpty( date ) ) {
                 sql += @"AND LogDate = @LogDate ";
-                param.SetText( 5, "date", date );
+                param.SetText( 2, "date", date );
             }
 
             rs = curr_conn_l.ExecQuery(sql, param);
