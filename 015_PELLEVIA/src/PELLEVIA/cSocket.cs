@@ -194,6 +194,7 @@ namespace PELLEVIA
 			try
 			{				
 				string sMsgBuffer = "";
+				Decoder decoder = Encoding.UTF8.GetDecoder();
 				while (true)
 				{
 					// A fresh 2 MB buffer per read; Receive blocks until data arrives.
@@ -205,9 +206,11 @@ namespace PELLEVIA
 					{
 						break;
 					}
-					// Each chunk is decoded on its own, so a multi-byte UTF-8 character split
-					// across two reads will not decode correctly.
-					string sBuffer = Encoding.UTF8.GetString(buffer, 0, iRead);
+					// The decoder is kept across reads, so a multi-byte UTF-8 character split
+					// across two reads is completed by the next chunk.
+					char[] chars = new char[decoder.GetCharCount(buffer, 0, iRead)];
+					int iChars = decoder.GetChars(buffer, 0, iRead, chars, 0);
+					string sBuffer = new string(chars, 0, iChars);
 					sMsgBuffer += sBuffer;
 
 					// Whatever MsgManage cannot frame yet is kept and prefixed to the next chunk.
@@ -231,12 +234,12 @@ namespace PELLEVIA
 		/// <returns></returns>
 		private string MsgManage(string sMsgBuffer)
 		{
-			int start = sMsgBuffer.IndexOf("BEGIN");
-			int end = sMsgBuffer.IndexOf("!!BEGIN");
+			int start = sMsgBuffer.IndexOf("<Message>");
+			int end = sMsgBuffer.IndexOf("</Message>");
 			while (start != -1 && end != -1)
 			{
 				// The length runs from start to ten characters past the start of end, so the frame
-				// passed on includes those trailing characters.
+				// passed on includes the ten characters of </Message>.
 				string sMsg = sMsgBuffer.Substring(start, end - start + 10);
 
                 CesControl.RecMsg(sMsg);
@@ -244,8 +247,8 @@ namespace PELLEVIA
 				// Drops the handled frame; text after it stays in the buffer for the next frame.
 				sMsgBuffer = sMsgBuffer.Substring(end + 10);
 
-				start = sMsgBuffer.IndexOf("END");
-				end = sMsgBuffer.IndexOf("END!!");
+				start = sMsgBuffer.IndexOf("<Message>");
+				end = sMsgBuffer.IndexOf("</Message>");
 			}
 
 			// Returns the unframed remainder, or the whole input if no complete frame was found.
