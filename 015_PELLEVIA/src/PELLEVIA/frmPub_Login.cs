@@ -348,7 +348,7 @@ namespace PELLEVIA
             }
             try
             {
-                ld = new LdapConnection(string.Format("LDAP://{0}:{1}", ldapHost, ldapPort));
+                ld = new LdapConnection(string.Format("{0}:{1}", ldapHost, ldapPort));
                 ld.SessionOptions.ProtocolVersion = 3;
                 ld.AuthType = AuthType.Basic;
                 ld.Credential = new NetworkCredential(ldapBindDn, ldapPwd);
