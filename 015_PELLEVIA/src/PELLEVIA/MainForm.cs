@@ -236,9 +236,11 @@ namespace PELLEVIA
 						{
 							im2.ConfirmCloseWithTransfers(false);
 						}
-						return true;
 					}
-					return false;
+					else
+					{
+						return false;
+					}
 				}
 			}
 			cMsgInfoNew cMsgInfoNew = new cMsgInfoNew();
@@ -615,7 +617,7 @@ namespace PELLEVIA
 						if (!(current2.GrpName != current))
 						{
 							ESUser eSUser = this.users.ItemById(current2.ContactId);
-							if (this.ShouldShow(eSUser.Id))
+							if (eSUser != null && this.ShouldShow(eSUser.Id))
 							{
 								contactTree.AddNode(string.Concat(new object[]
 								{

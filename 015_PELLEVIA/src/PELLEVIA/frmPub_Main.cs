@@ -117,8 +117,6 @@
   							// above.
   							msgWnd.TerminateFile(false);
   						}
-  						
-  						return true;
   					}
   					else
   					{
@@ -523,7 +521,7 @@
   					
   					ESUser u = _users.ItemById(c.ContactId);
   					
-  					if(!GetNeedAppendUser(u.Id))
+  					if(u == null || !GetNeedAppendUser(u.Id))
   						continue;
   					
   					// Custom-group members use the MC_UCR prefix. This lets the right-click
@@ -819,9 +817,9 @@
   			if(e.Node == null)
   				return;
   			
-  			// Only contact nodes, MC_UCR or MC_USR, open a menu on right-click. Folders and group
-  			// headers are ignored.
-  			if( ! (e.Node.Name.Contains(Global.MC_UCR) || e.Node.Name.StartsWith(Global.MC_USR)))
+  			// Only contact nodes, MC_UCR or MC_USR, and custom group headers, MC_GRP, open a menu
+  			// on right-click. Folders are ignored.
+  			if( ! (e.Node.Name.Contains(Global.MC_UCR) || e.Node.Name.StartsWith(Global.MC_USR) || e.Node.Name.StartsWith(Global.MC_GRP)))
   				return;
   			
   			// The node is selected first, because the menu handlers read trvNames.SelectedNode.

@@ -117,7 +117,6 @@ namespace PELLEVIA
                         {
                             item.TerminateFile(false);
                         }
-                        return true;
                     }
                     else
                     {
@@ -569,7 +568,7 @@ namespace PELLEVIA
                     if (!string.IsNullOrEmpty(icu.GrpName) && icu.GrpName == item)
                     {
                         eu_s = m_users.ItemById(icu.ContactId);
-                        if (ShowOnlineContact(eu_s.Id))
+                        if (eu_s != null && ShowOnlineContact(eu_s.Id))
                         {
                             tv.AddNode("G-U-" + icu.ContactId, string.IsNullOrEmpty(eu_s.DispName) ? eu_s.Name : eu_s.DispName, "G" + item,
                                        m_onLineContacts.Contains(icu.ContactId.ToString()) ? "online" : "offline", "", false, false, false);
