@@ -173,10 +173,7 @@ namespace PELLEVIA
                 //因为 发送端并不知道文件是否已经收到，才发送了该文件数据
                 //所以等一会儿再保存，以免第二次接收的文件显示保存失败
                 Thread.Sleep(200);
-                ParameterizedThreadStart ts = new ParameterizedThreadStart(SaveFileData);
-                Thread myThread = new Thread(ts);
-                myThread.IsBackground = true;
-                myThread.Start(mi);
+                SaveFileData(mi);
 
             }
             else if (mi.MsgInfo.SourceType == CESEnum_ImQSourceType.T18_File_TERMINATE)
@@ -241,10 +238,11 @@ namespace PELLEVIA
             string sourceId = name.Split(new char[] { '-' })[1];
 
             //打开文件
-            FileStream inStream = new FileStream(path, FileMode.Open, FileAccess.Read);
+            FileStream inStream = null;
 
             try
             {
+                inStream = new FileStream(path, FileMode.Open, FileAccess.Read);
                 long total = inStream.Length;
 
                 //每次发送 1 ＭＢ
@@ -306,6 +304,17 @@ namespace PELLEVIA
 
                 //显示打开文件的链接
                 ShowFinished(sourceId);
+            }
+            catch (Exception ex)
+            {
+                try
+                {
+                    SetFileState(sourceId, FileState.RejectAccept);
+                    SetStatusText(sourceId, ex.Message);
+                }
+                catch (Exception)
+                {
+                }
             }
             finally
             {

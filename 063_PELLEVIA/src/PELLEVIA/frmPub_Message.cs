@@ -174,17 +174,13 @@ namespace PELLEVIA
                 CancelSendFile(mi.MsgInfo.SourceId, false);
                 return;
             }
-            //3.1 收到文件数据,创建线程写入文件
+            //3.1 收到文件数据,写入文件
             if (mi.MsgInfo.SourceType == CESEnum_ImQSourceType.S_File)
             {
 
                 //睡眠线程，防止定时器已经获取该文件进度
                 System.Threading.Thread.Sleep(200);
-                System.Threading.ParameterizedThreadStart paraThreadStart =
-                      new System.Threading.ParameterizedThreadStart(SendFileReq);
-                System.Threading.Thread thread = new System.Threading.Thread(paraThreadStart);
-                thread.IsBackground = true;
-                thread.Start(mi);//由于目前直接传递当前对象值，所以如果进度被关闭的话要额外检查
+                SendFileReq(mi);
                 return;
             }
             //4 收到终止传送文件消息
@@ -245,8 +241,17 @@ namespace PELLEVIA
             string[] aryTxt = lbl.Name.Split('-');
 
             string sRecId = aryTxt[1];
-            System.IO.FileStream fs = new System.IO.FileStream(file, System.IO.FileMode.Open,
+            System.IO.FileStream fs;
+            try
+            {
+                fs = new System.IO.FileStream(file, System.IO.FileMode.Open,
                         System.IO.FileAccess.Read);
+            }
+            catch (Exception ex)
+            {
+                TtChangeTxt(sRecId, ex.Message);
+                return;
+            }
             try
             {
                 long total = fs.Length; // 文件总长度
