@@ -112,6 +112,13 @@ public class ScreenCaptureForm : Form {
 
     void _drawRect(Graphics g) {
         g.DrawRectangle(pen, rect);
+        // Handle slots 5, 6 and 7 (FindSquare 6, 7 and 8) sit on the right edge: top, middle, bottom.
+        fourSquare[5].Location = new Point(rect.Right - 4, rect.Y);
+        fourSquare[6].Location = new Point(rect.Right - 4, rect.Y + rect.Height / 2 - 2);
+        fourSquare[7].Location = new Point(rect.Right - 4, rect.Bottom - 4);
+        for (int i = 5; i < fourSquare.Length; i++) {
+            g.FillRectangle(Brushes.Black, fourSquare[i]);
+        }
     }
 
     Image drawOnImage(Image img, int x, int y) {
@@ -266,9 +273,9 @@ public class ScreenCaptureForm : Form {
                 rect.Size = new Size(mouseX - rect.X, mouseY - rect.Y);
                 break;
             case ResizeHandle.RightTop:
-                // Height grows by how far the mouse is above handle slot 5, e.g. handle Y 200 and
-                // mouse Y 180 adds 20.
-                rect.Size = new Size(mouseX - rect.X, rect.Height + fourSquare[5].Y - mouseY);
+                // The top edge follows the mouse, keeping the bottom edge in place.
+                rect.Size = new Size(mouseX - rect.X, rect.Bottom - mouseY);
+                rect.Y = mouseY;
                 break;
             default:
                 break;

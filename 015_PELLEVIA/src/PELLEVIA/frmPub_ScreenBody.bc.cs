@@ -147,16 +147,18 @@ namespace PELLEVIA
         {
             int width = 0;
             int height = 0;
-            if( y < rectangle.Y ) {
+            if( y < prePoint.Y ) {
                 rectangle.Y = y;
                 height = prePoint.Y - y;
             } else {
+                rectangle.Y = prePoint.Y;
                 height = y - prePoint.Y;
             }
-            if( x < rectangle.X ) {
+            if( x < prePoint.X ) {
                 rectangle.X = x;
                 width = prePoint.X - x;
             } else {
+                rectangle.X = prePoint.X;
                 width = x - prePoint.X;
             }
             rectangle.Size = new Size( width, height );
@@ -169,6 +171,19 @@ namespace PELLEVIA
         private void RangeHandler( Graphics g )
         {
             g.DrawRectangle( this.p, this.rectangle );
+            int l = rectangle.X, t = rectangle.Y, r = rectangle.Right - 4, b = rectangle.Bottom - 4;
+            int mx = rectangle.X + rectangle.Width / 2 - 2, my = rectangle.Y + rectangle.Height / 2 - 2;
+            this.rectanglehandler[0].Location = new Point( l, t );
+            this.rectanglehandler[1].Location = new Point( mx, t );
+            this.rectanglehandler[2].Location = new Point( r, my );
+            this.rectanglehandler[3].Location = new Point( mx, b );
+            this.rectanglehandler[4].Location = new Point( l, b );
+            this.rectanglehandler[5].Location = new Point( r, t );
+            this.rectanglehandler[6].Location = new Point( l, my );
+            this.rectanglehandler[7].Location = new Point( r, b );
+            for( int i = 0; i < this.rectanglehandler.Length; i++ ) {
+                g.FillRectangle( Brushes.Black, this.rectanglehandler[i] );
+            }
         }
         #endregion
 
@@ -344,16 +359,18 @@ namespace PELLEVIA
                         rectangle.X = x;
                         m_x = x;
                     } else {
-                        rectangle.Size = new Size( x - rectangle.X, rectangle.Height );
+                        rectangle.Size = new Size( rectangle.Right - x, rectangle.Height );
+                        rectangle.X = x;
+                        m_x = x;
                     }
                     break;
                 case HandlerMode.Southeast:
                     rectangle.Size = new Size( x - rectangle.X, y - rectangle.Y );
                     break;
                 case HandlerMode.Northeast:
-                    // The height grows by how far y is above the stored handler 6 position,
-                    // keeping the bottom edge in place.
-                    rectangle.Size = new Size( x - rectangle.X, rectangle.Height + this.rectanglehandler[5].Y - y );
+                    // The top edge follows y, keeping the bottom edge in place.
+                    rectangle.Size = new Size( x - rectangle.X, rectangle.Bottom - y );
+                    rectangle.Y = y;
                     break;
             }
             this.RangeHandler( graphics );
