@@ -113,7 +113,7 @@ public partial class ScreenCaptureForm : Form
         // Normalize against mouseDownPoint so dragging up or left still gives a positive size.
         // Down at (100,100) with the cursor at (60,130) gives X=60, Y=100, 40x30.
         int w = 0, h = 0;
-        if (y < showrec.Y)
+        if (y < mouseDownPoint.Y)
         {
             showrec.Y = y;
             h = mouseDownPoint.Y - y;
@@ -123,7 +123,7 @@ public partial class ScreenCaptureForm : Form
             showrec.Y = mouseDownPoint.Y;
             h = y - mouseDownPoint.Y;
         }
-        if (x < showrec.X)
+        if (x < mouseDownPoint.X)
         {
             showrec.X = x;
             w = mouseDownPoint.X - x;
