@@ -93,16 +93,18 @@ public class ScreenCaptureForm : Form {
         int DrawWidth = 0, DrawHeight = 0;
         // The origin moves only when the mouse crosses left of or above it; size is always taken
         // from startPoint, so dragging in any direction gives a non-negative size.
-        if (y < rect.Y) {
+        if (y < startPoint.Y) {
             rect.Y = y;
             DrawHeight = startPoint.Y - y;
         } else {
+            rect.Y = startPoint.Y;
             DrawHeight = y - startPoint.Y;
         }
-        if (x < rect.X) {
+        if (x < startPoint.X) {
             rect.X = x;
             DrawWidth = startPoint.X - x;
         } else {
+            rect.X = startPoint.X;
             DrawWidth = x - startPoint.X;
         }
 
