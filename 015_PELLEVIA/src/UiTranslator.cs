@@ -168,8 +168,11 @@ public class UiTranslator
         if (c.Tag != null)
         {
             controlText = Translate(c.Tag.ToString());
-            c.Text = controlText;
-            c.ToolTipText = controlText;
+            if (!string.IsNullOrEmpty(controlText))
+            {
+                c.Text = controlText;
+                c.ToolTipText = controlText;
+            }
         }
 
         if (c as ToolStripMenuItem != null)
@@ -235,11 +238,15 @@ public class UiTranslator
     public static string ReplacePlaceholders(string infomation, params string [] msgs)
     {
             string info = infomation;
+            int start = 0;
             for (int i = 0; i < msgs.Length; i++)
             {
-                if (info.IndexOf("@") <= -1)
+                int pos = info.IndexOf("@", start);
+                if (pos <= -1)
                     break;
-                info = info.Replace("@", "[" + msgs[i] + "]");
+                string part = "[" + msgs[i] + "]";
+                info = info.Substring(0, pos) + part + info.Substring(pos + 1);
+                start = pos + part.Length;
             }
             return info;
     }

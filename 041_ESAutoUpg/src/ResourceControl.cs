@@ -165,7 +165,7 @@ public class ResourceControl
     }
 
     /// <summary>
-    /// A tagged item takes the looked-up text and tooltip even when they are empty. Menu items
+    /// A tagged item takes the looked-up text and tooltip when they are non-empty. Menu items
     /// recurse into their drop-down items.
     /// </summary>
     private static void ShowRes(ToolStripItem item)
@@ -174,9 +174,12 @@ public class ResourceControl
         if (item.Tag != null)
         {
             str = LoadResString(item.Tag.ToString());
-            item.Text = str;
+            if (!string.IsNullOrEmpty(str))
+            {
+                item.Text = str;
 
-            item.ToolTipText = str;
+                item.ToolTipText = str;
+            }
 
 
         }

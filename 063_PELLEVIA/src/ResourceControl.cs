@@ -180,8 +180,11 @@ public class ResourceControl
         if (tsi.Tag != null)
         {
             str = LoadResString(tsi.Tag.ToString());
-            tsi.Text = str;
-            tsi.ToolTipText = str;
+            if (!string.IsNullOrEmpty(str))
+            {
+                tsi.Text = str;
+                tsi.ToolTipText = str;
+            }
         }
         if (tsi is ToolStripMenuItem)
         {
@@ -226,13 +229,17 @@ public class ResourceControl
     public static string GetErrMsg(string errMsg, params string[] args)
     {
         string str = errMsg;
+        int start = 0;
         for (int i = 0; i < args.Length; i++)
         {
-            if (str.IndexOf("@") <= -1)
+            int pos = str.IndexOf("@", start);
+            if (pos <= -1)
             {
                 return str;
             }
-            str = str.Replace("@", "[" + args[i] + "]");
+            string part = "[" + args[i] + "]";
+            str = str.Substring(0, pos) + part + str.Substring(pos + 1);
+            start = pos + part.Length;
         }
         return str;
     }
