@@ -127,10 +127,7 @@ public class MessageForm : BaseForm {
         }
         if (message.MsgInfo.SourceType == CESEnum_ImQSourceType.EImQSourceTypeC2C_FileTransffer) {
             Thread.Sleep(200);
-            ParameterizedThreadStart ts = new ParameterizedThreadStart(this.ReceiveFileChunk);
-            Thread thd = new Thread(ts);
-            thd.IsBackground = true;
-            thd.Start(message);
+            this.ReceiveFileChunk(message);
             return;
         }
         if (message.MsgInfo.SourceType == CESEnum_ImQSourceType.EImQSourceTypeC2C_FileTransffer_Cancel) {
@@ -169,7 +166,13 @@ public class MessageForm : BaseForm {
         string path = lblPath.Text;
         string name = lblPath.Name;
         string sourceId = name.Split('-')[1];
-        FileStream fs = new FileStream(path, FileMode.Open, FileAccess.Read);
+        FileStream fs;
+        try {
+            fs = new FileStream(path, FileMode.Open, FileAccess.Read);
+        } catch (Exception ex) {
+            this.SetProgressText(sourceId, ex.Message);
+            return;
+        }
         try {
             long top = fs.Length;
             byte[] buff = new byte[1048576];

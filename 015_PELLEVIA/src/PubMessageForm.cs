@@ -139,10 +139,7 @@ public class PubMessageForm : BaseForm
         else if (msg.MsgInfo.SourceType == CESEnum_ImQSourceType.isSendFile)
         {
             Thread.Sleep(200);
-            System.Threading.ParameterizedThreadStart rp = new System.Threading.ParameterizedThreadStart(this.RecFile);
-            System.Threading.Thread thread = new System.Threading.Thread(rp);
-            thread.IsBackground = true;
-            thread.Start(msg);
+            this.RecFile(msg);
         }
         else if (msg.MsgInfo.SourceType == CESEnum_ImQSourceType.cancelSendFile)
         {
@@ -193,7 +190,16 @@ public class PubMessageForm : BaseForm
         System.Windows.Forms.Label pathLabel = (System.Windows.Forms.Label)state;
         string path = pathLabel.Text;
         string recId = pathLabel.Name.Split('-')[1];
-        FileStream fs = new FileStream(path, FileMode.Open, FileAccess.Read);
+        FileStream fs;
+        try
+        {
+            fs = new FileStream(path, FileMode.Open, FileAccess.Read);
+        }
+        catch (System.Exception ex)
+        {
+            this.SetProgressDesc(recId, ex.Message);
+            return;
+        }
         try
         {
             long fileLen = fs.Length;
@@ -991,9 +997,10 @@ public class PubMessageForm : BaseForm
             string savedRtf = this.rtxSend.Rtf;
             this.rtxSend.Text = "";
             this.rtxSend.Rtf = this.rtxRec.SelectedRtf;
+            string forwardRtf = this.rtxSend.Rtf;
             foreach (ESUser user in (List<ESUser>)selectedUsers)
             {
-                this.SendMessage(this.rtxSend.Rtf, user, user.Id == this.toUserId);
+                this.SendMessage(forwardRtf, user, user.Id == this.toUserId);
             }
             if (!string.IsNullOrEmpty(savedRtf))
             {

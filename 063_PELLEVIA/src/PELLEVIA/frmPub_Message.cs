@@ -1151,9 +1151,10 @@ namespace PELLEVIA
                 string strTemp = rtxSend.Rtf;
                 rtxSend.Text = "";
                 rtxSend.Rtf = rtxRec.SelectedRtf;
+                string strForward = rtxSend.Rtf;
                 foreach (ESUser user in selUsers)
                 {
-                    SendMsg(rtxSend.Rtf, user, user.Id == m_iToUser);
+                    SendMsg(strForward, user, user.Id == m_iToUser);
                 }
                 if (!string.IsNullOrEmpty(strTemp))
                 {
