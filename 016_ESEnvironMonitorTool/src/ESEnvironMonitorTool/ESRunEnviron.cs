@@ -180,7 +180,14 @@ namespace ESEnvironMonitorTool
                     throw new Exception(ResourceExternal.LoadResString("R70641","请检查Excel服务器是否安装正确。"));
                 }
 
-                string sEnvPath = Environment.GetEnvironmentVariable("Path", EnvironmentVariableTarget.Machine);
+                string sEnvPath = null;
+                using (RegistryKey envKey = Registry.LocalMachine.OpenSubKey(@"SYSTEM\CurrentControlSet\Control\Session Manager\Environment"))
+                {
+                    if (envKey != null)
+                    {
+                        sEnvPath = envKey.GetValue("Path", null, RegistryValueOptions.DoNotExpandEnvironmentNames) as string;
+                    }
+                }
                 if (string.IsNullOrEmpty(sEnvPath))
                 {
                     throw new Exception(ResourceExternal.LoadResString("R70642","未获取到环境变量中Path的值。"));
@@ -197,7 +204,7 @@ namespace ESEnvironMonitorTool
                 // visited.
                 for (int i = lstRandom.Count - 1; i >= 0; i--)
                 {
-                    string strPath = lstRandom[i];
+                    string strPath = Environment.ExpandEnvironmentVariables(lstRandom[i]);
                     if (strPath.EndsWith("\\"))
                     {
                         strPath = strPath.Substring(0, strPath.Length - 1);
@@ -235,7 +242,10 @@ namespace ESEnvironMonitorTool
 
                 // Writes the machine-scope Path. The message asks for a restart because processes
                 // that are already running keep their old environment.
-                Environment.SetEnvironmentVariable("Path", sEnvPath, EnvironmentVariableTarget.Machine);
+                using (RegistryKey envKey = Registry.LocalMachine.OpenSubKey(@"SYSTEM\CurrentControlSet\Control\Session Manager\Environment", true))
+                {
+                    envKey.SetValue("Path", sEnvPath, RegistryValueKind.ExpandString);
+                }
 
                 retResult.State = true;
                 retResult.ResultMsg = ResourceExternal.LoadResString("R70645","修复完成，请重新启动计算机。");
