@@ -39,9 +39,9 @@ namespace ESEnvironMonitorTool
                 processStartInfo.Verb = "runas";
                 if (param != null)
                 {
-                    // Arguments are joined with single spaces and no quoting, so an argument that
-                    // contains spaces arrives as several.
-                    processStartInfo.Arguments = String.Join(" ", param);
+                    // Each argument is quoted before joining, so an argument that contains spaces
+                    // arrives whole.
+                    processStartInfo.Arguments = String.Join(" ", Array.ConvertAll(param, QuoteArgument));
                 }
                 try
                 {
@@ -58,6 +58,25 @@ namespace ESEnvironMonitorTool
                 // copy carries on.
                 Application.Exit();
             }
+        }
+
+        private static string QuoteArgument(string arg)
+        {
+            if (arg.Length > 0 && arg.IndexOfAny(new[] { ' ', '\t', '\n', '\v', '"' }) < 0)
+                return arg;
+            System.Text.StringBuilder sb = new System.Text.StringBuilder("\"");
+            int backslashes = 0;
+            foreach (char c in arg)
+            {
+                if (c == '\\') { backslashes++; continue; }
+                if (c == '"') sb.Append('\\', backslashes * 2 + 1);
+                else sb.Append('\\', backslashes);
+                backslashes = 0;
+                sb.Append(c);
+            }
+            sb.Append('\\', backslashes * 2);
+            sb.Append('"');
+            return sb.ToString();
         }
 
 
