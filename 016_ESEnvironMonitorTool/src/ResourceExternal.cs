@@ -35,10 +35,10 @@ internal static class ResourceExternal
 
                 // Only the listed culture names choose Traditional Chinese. Other "zh" cultures
                 // get Simplified Chinese, and non-Chinese cultures load no external table.
-                if (String.CompareOrdinal(curCultural, "zh-cht") == 0
-                    || String.CompareOrdinal(curCultural, "zh-tw") == 0
-                    || String.CompareOrdinal(curCultural, "zh_cht") == 0
-                    || String.CompareOrdinal(curCultural, "zh_tw") == 0)//(以下都返回的繁体）
+                if (String.Compare(curCultural, "zh-cht", StringComparison.OrdinalIgnoreCase) == 0
+                    || String.Compare(curCultural, "zh-tw", StringComparison.OrdinalIgnoreCase) == 0
+                    || String.Compare(curCultural, "zh_cht", StringComparison.OrdinalIgnoreCase) == 0
+                    || String.Compare(curCultural, "zh_tw", StringComparison.OrdinalIgnoreCase) == 0)//(以下都返回的繁体）
                 {
                     resCult = "zhcht";//繁体中文
                 }
