@@ -36,6 +36,7 @@ public class modCmd
 
             process.StandardInput.AutoFlush = true;
             //文件cmd返回的字符串给result
+            process.BeginErrorReadLine();
             result = process.StandardOutput.ReadToEnd();
             //等待程序执行完退出进程
             process.WaitForExit();
@@ -82,6 +83,7 @@ public class modCmd
             process.StandardInput.AutoFlush = true;
 
             //文件cmd返回的字符串给result
+            process.BeginErrorReadLine();
             process.StandardOutput.ReadToEnd();
             //等待程序执行完退出进程
             process.WaitForExit();

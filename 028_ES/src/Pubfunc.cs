@@ -1422,10 +1422,10 @@ public static class Pubfunc
             MyProcess.StartInfo.RedirectStandardError = true;
             MyProcess.StartInfo.CreateNoWindow = hide;
             MyProcess.Start();
-            // "&exit" ends the cmd session after the command, so ReadToEnd can return. Standard
-            // error is redirected but never read.
+            // "&exit" ends the cmd session after the command, so ReadToEnd can return.
             MyProcess.StandardInput.WriteLine(cmd + "&exit");
             MyProcess.StandardInput.AutoFlush = true;
+            MyProcess.BeginErrorReadLine();
             result = MyProcess.StandardOutput.ReadToEnd();
             MyProcess.WaitForExit();
             MyProcess.Close();
@@ -1456,6 +1456,7 @@ public static class Pubfunc
             MyProcess.StartInfo.RedirectStandardError = true;
             MyProcess.StartInfo.CreateNoWindow = hide;
             MyProcess.Start();
+            MyProcess.BeginErrorReadLine();
             result = MyProcess.StandardOutput.ReadToEnd();
             MyProcess.WaitForExit();
             MyProcess.Close();

@@ -31,6 +31,7 @@ public class modCmd
             // Stdout is read only after the exit, so a command whose output fills the pipe buffer
             // can block before cmd.exe finishes.
             pro.WaitForExit();
+            pro.BeginErrorReadLine();
             result = pro.StandardOutput.ReadToEnd();
             pro.Close();
         }
@@ -100,6 +101,7 @@ public class modCmd
             // is discarded.
             pro.StandardInput.WriteLine(cmd + "&exit");
             pro.StandardInput.AutoFlush = true;
+            pro.BeginErrorReadLine();
             pro.StandardOutput.ReadToEnd();
             pro.WaitForExit();
             pro.Close();

@@ -41,6 +41,7 @@ namespace ESCreateDB
                 p.StandardInput.AutoFlush = true;
                 // Output is read fully before WaitForExit, so a full pipe cannot block the child
                 // process while this thread waits.
+                p.BeginErrorReadLine();
                 result = p.StandardOutput.ReadToEnd();
                 p.WaitForExit();
 
@@ -119,6 +120,7 @@ namespace ESCreateDB
                 p.StandardInput.WriteLine(cmd + "&exit");
 
                 p.StandardInput.AutoFlush = true;
+                p.BeginErrorReadLine();
                 string result = p.StandardOutput.ReadToEnd();
                 p.WaitForExit();
                 p.Close();
