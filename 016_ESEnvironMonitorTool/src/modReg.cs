@@ -211,7 +211,7 @@ public class modReg
         string sKey = @"Software\Microsoft\Office";
         RegistryKey key = Registry.CurrentUser.OpenSubKey(sKey);
         bool find = false;
-        FindOfficeAddinDisabledItems(key, cstJalbeLiaConnect, ref find);
+        if (key != null) FindOfficeAddinDisabledItems(key, cstJalbeLiaConnect, ref find);
         return find;
     }
     //key：顶级节点
@@ -259,7 +259,7 @@ public class modReg
     {
         string sKey = @"Software\Microsoft\Office";
         RegistryKey key = Registry.CurrentUser.OpenSubKey(sKey, true);
-        DeleteOfficeAddinDisabledItems(key, cstJalbeLiaConnect);
+        if (key != null) DeleteOfficeAddinDisabledItems(key, cstJalbeLiaConnect);
     }
     //key：顶级节点
     private static void DeleteOfficeAddinDisabledItems(RegistryKey key, string addinKeyWord)
