@@ -141,7 +141,7 @@ public class frmSys_DropDB : baseForm
   {
     // A path is required only when dropping with backup. On OceanBase the backup controls are
     // hidden, so they are not checked.
-    if (rdoDropDB.Checked && chkBackUp.Checked && string.IsNullOrEmpty(txtPath.Text) && (m_oSt.dbmsType != DBMSTypes.OceanBase))
+    if (rdoDropDB.Checked && chkBackUp.Checked && string.IsNullOrEmpty(txtPath.Text.Trim()) && (m_oSt.dbmsType != DBMSTypes.OceanBase))
     {
       ErrorControl.EchoError(this, 39709, ResourceControl.LoadResString(39709, "请选择数据库备份目录"), this.Text);
       txtPath.Focus();// 设置焦点
@@ -159,13 +159,22 @@ public class frmSys_DropDB : baseForm
         return;
       }
       // 删除时，如果该目录不存在则创建
-      if (!string.IsNullOrEmpty(txtPath.Text.Trim()))
+      if (m_bIsLocalHost && !string.IsNullOrEmpty(txtPath.Text.Trim()))
       {
         if (!System.IO.Directory.Exists(txtPath.Text.Trim()))
         {
           // The message only informs the user; the folder is created after the dialog closes.
           ErrorControl.EchoError(this, 39723, ResourceControl.LoadResString(39723, "此目录不存在将新建"), this.Text);
-          System.IO.Directory.CreateDirectory(txtPath.Text.Trim());
+          try
+          {
+            System.IO.Directory.CreateDirectory(txtPath.Text.Trim());
+          }
+          catch (Exception ex)
+          {
+            ErrorControl.EchoError(this, -1, ex.Message, this.Text);
+            txtPath.Focus();
+            return;
+          }
         }
       }
       // On failure the form stays open so the user can retry or choose to keep the databases.
