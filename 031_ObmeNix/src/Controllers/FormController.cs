@@ -96,7 +96,7 @@ namespace ObmeNix.Controllers
                 }
                 if (!mbList.GetPage(pageNo, filter))
                 {
-                    retVals["ret"] = m_err.ErrNumber;
+                    retVals["ret"] = mbList.ErrInfo.ErrNumber;
                     retVals.Add("retDesc", mbList.ErrInfo.ErrDescription);
                 }
                 mbList.GetLayout();

@@ -95,7 +95,7 @@ namespace ObmeNix.Controllers
 
                 if (!m_ds.GetPage(pageNo, string.IsNullOrEmpty(filter) ? "" : " Where " + filter + " "))
                 {
-                    d["ErrNo"] = m_err.ErrNumber;
+                    d["ErrNo"] = m_ds.ErrInfo.ErrNumber;
                     d.Add("ErrMsg", m_ds.ErrInfo.ErrDescription);
                 }
 

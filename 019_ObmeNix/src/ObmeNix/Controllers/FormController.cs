@@ -95,7 +95,7 @@ namespace ObmeNix.Controllers
 
                 if (!lm.GetPage(pageNo, filter))
                 {
-                    jsonData["ErrNumber"] = m_err.ErrNumber;
+                    jsonData["ErrNumber"] = lm.ErrInfo.ErrNumber;
                     jsonData.Add("ErrDescription", lm.ErrInfo.ErrDescription);
                 }
                 lm.GetLayout();
@@ -903,7 +903,8 @@ namespace ObmeNix.Controllers
                 {
                     deserSource = JsonConvert.SerializeObject(new { ErrNumber = m.ErrInfo.ErrNumber, ErrDescription = m.ErrInfo.ErrDescription });
                 }
-                deserSource = JsonConvert.SerializeObject(new { ErrNumber = 0, StdBase = lStdBase, StdNames = sStds, PhysId = lPhysId, StdTypeId = lStdTypeId });
+                else
+                    deserSource = JsonConvert.SerializeObject(new { ErrNumber = 0, StdBase = lStdBase, StdNames = sStds, PhysId = lPhysId, StdTypeId = lStdTypeId });
 
             }
             catch (System.Exception ex)
