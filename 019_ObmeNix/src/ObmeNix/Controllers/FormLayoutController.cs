@@ -578,7 +578,7 @@ namespace ObmeNix.Controllers
             {
                 return Json(new { success = false, fileMsg = "不支持的文件类型" });
             }
-            string file_url = Path.Combine(Server.MapPath("/Uploads/"), fileName);
+            string file_url = Path.Combine(Server.MapPath("~/images/img_file/"), fileName);
             file.SaveAs(file_url);
             int maxWidth = 0;
             int maxHeight = 0;
