@@ -132,6 +132,12 @@ namespace ObmeNix.Controllers
 
             EsWxMpManager mpMng = new EsWxMpManager();
             mpInfo = mpMng.GetOne(mpId);
+            if (mpInfo == null)
+            {
+                SetErrorIntoViewBag(mpMng.Err);
+                mpInfo = new EsWxMp();
+                return View(mpInfo);
+            }
             IEnumerable<EsWxMp> allMps = mpMng.GetAll(st.loginInfo.appId);
 
             foreach (EsWxMp mp in allMps)
