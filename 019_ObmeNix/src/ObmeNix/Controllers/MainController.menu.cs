@@ -105,7 +105,7 @@ namespace ObmeNix.Controllers
             }
             string wxMenuStr = new JObject(new JProperty("button", arr)).ToString();
             string result = StateManager.wxApiCaller.CreateMenu(wxMenuStr);
-            if(result.Contains("ok"))
+            if(result.Contains("\"errmsg\":\"ok\""))
             {
                 return JsonConvert.SerializeObject(new { ErrNumber = 0, ErrDescription = "成功生成菜单,注意需要等待一段时间微信平台才会刷菜单，一般1分钟之内的时间，因为有cache要等有效期过去才能完全同步。" });
             }
@@ -227,7 +227,7 @@ namespace ObmeNix.Controllers
                             if (lastNode == null) { break; }
                             if (item.Value.OrderNo == lastNode.OrderNo)
                             {
-                                item.Value.OrderNo = lastNode.OrderNo + 1;
+                                lastNode.OrderNo = item.Value.OrderNo + 1;
                             }
                             else
                             {
