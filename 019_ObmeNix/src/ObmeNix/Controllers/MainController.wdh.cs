@@ -84,6 +84,10 @@ namespace ObmeNix.Controllers
             {
                 SetErrorIntoViewBag(m_err);
             }
+            else if (!IsAdmin())
+            {
+                SetErrorIntoViewBag(-500,"只有可设计用户才能管理数据来源");
+            }
             else
             {
                 EsWxDataSourceESManager dsMan = new EsWxDataSourceESManager();
@@ -250,6 +254,10 @@ namespace ObmeNix.Controllers
                 {
                     SetErrorIntoViewBag(m_err);
                 }
+                else if (!IsAdmin())
+                {
+                    SetErrorIntoViewBag(-500,"只有可设计用户才能管理DB数据表");
+                }
                 else
                 {
                     EsWxDataSourceESManager dsMan = new EsWxDataSourceESManager();
@@ -334,6 +342,10 @@ namespace ObmeNix.Controllers
             {
                 SetErrorIntoViewBag(m_err);
             }
+            else if (!IsAdmin())
+            {
+                SetErrorIntoViewBag(-500,"只有可设计用户才能管理DB数据表");
+            }
             else
             {
                 ESDtDesignerAcl acl = WxAcl2ESDtDesignerAcl(acls);
@@ -386,6 +398,10 @@ namespace ObmeNix.Controllers
             if (connState.assigned == 0)
             {
                 SetErrorIntoViewBag(m_err);
+            }
+            else if (!IsAdmin())
+            {
+                SetErrorIntoViewBag(-500,"只有可设计用户才能管理DB数据表");
             }
             else
             {
