@@ -195,6 +195,16 @@ namespace ObmeNix.Controllers
                     nodes.Add(node);
                     wxNodes.Add(name, node);
                 }
+                else if (!wxNodes.ContainsKey(parentNode.Attributes["id"].Value))
+                {
+                    parentOpName = parentNode.Attributes["id"].Value;
+                    if (!optionNodes.TryGetValue(parentOpName, out nodes))
+                    {
+                        nodes = new List<WxExpNode>();
+                        optionNodes.Add(parentOpName, nodes);
+                    }
+                    nodes.Add(node);
+                }
                 else
                 {
                     id = parentNode.Attributes["id"].Value;
