@@ -78,7 +78,8 @@ namespace ObmeNix.Controllers
                 db = state.db;
             }
             state.db = db;
-            thisConn.m_stateForEsCore3.db = db;
+            if (thisConn != null)
+                thisConn.m_stateForEsCore3.db = db;
         }
         protected System.Web.SessionState.HttpSessionState MySession
         {
