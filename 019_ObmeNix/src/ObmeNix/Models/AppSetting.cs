@@ -28,9 +28,12 @@ namespace ObmeNix.Models
             { 
                 // The first request for a database loads its settings and stores them; later
                 // requests get the same object until ReLoad clears the dictionary.
-                if (!AppSettings.ContainsKey(db))
-                    AppSettings.Add(db, GetAppSetting(db));
-                return AppSettings[db];
+                lock (AppSettings)
+                {
+                    if (!AppSettings.ContainsKey(db))
+                        AppSettings.Add(db, GetAppSetting(db));
+                    return AppSettings[db];
+                }
             }
         }
 
@@ -74,7 +77,10 @@ namespace ObmeNix.Models
 
         public void ReLoad()
         {
-            this.AppSettings.Clear();
+            lock (AppSettings)
+            {
+                this.AppSettings.Clear();
+            }
         }
 
         /// <summary>
