@@ -52,14 +52,14 @@ namespace ObmeNix.Models
                             // Hashtable.Add throws if the key already exists, so a style table
                             // that already holds "FormatType" cannot be passed in again.
                             style.Add("FormatType", i);
-                            strValue = TransFormDouble(value, strExpression);
-                            if (style.ContainsKey("Capital"))
+                            strValue = TransFormDouble(value, strNum);
+                            if (style.ContainsKey("Capital" + i))
                             {
-                                return TransFormChinese(strValue, style["Capital"].ToString());//数字大写方法
+                                return TransFormChinese(strValue, style["Capital" + i].ToString());//数字大写方法
                             }
-                            else if (style.ContainsKey("Key"))
+                            else if (style.ContainsKey("Key" + i))
                             {
-                                return TransFormChinese(strValue, style["Key"].ToString());//数字大写方法
+                                return TransFormChinese(strValue, style["Key" + i].ToString());//数字大写方法
                             }
                             else
                             {
@@ -126,17 +126,17 @@ namespace ObmeNix.Models
             try
             {
                 //当"_"，"\\"结尾时错误；
-                //每个格式字符串只能有一个区域
+                //每个格式字符串最多四个区域
                 if (Regex.IsMatch(formatValue, "[_/]$") ||
                     Regex.IsMatch(formatValue, @"\\$") ||
-                    Regex.Matches(formatValue, ";").Count > 1)
+                    Regex.Matches(formatValue, ";").Count > 3)
                 {
                     throw new Exception("wrong_format");
                 }
                 //将格式字符串分割，判断分割后格式字符串格式
                 string[] formatValues = formatValue.Split(';');
-                // A string with more than one ';' has already thrown above, so this guard cannot
-                // be reached with more than two parts.
+                // A string with more than three ';' has already thrown above, so this guard cannot
+                // be reached with more than four parts.
                 if (formatValues.Length > 4)
                     throw new Exception("wrong_format");
                 //数量为1  解析所有式样
@@ -151,12 +151,11 @@ namespace ObmeNix.Models
                 {
 
                     AnalysisFormatValue(0, formatValues[0], style);
-                    // Only a "DateFormat" key with no section suffix is tested, while
-                    // AnalysisFormatValue stores "DateFormat0" to "DateFormat3".
-                    if (style.ContainsKey("DateFormat"))//如果是时间格式
+                    // The first section's "DateFormat0" entry is empty unless it holds a date form.
+                    if (!string.IsNullOrEmpty(style["DateFormat0"] as string))//如果是时间格式
                     {
                         AnalysisFormatValue(1, formatValues[1], style);
-                        AnalysisFormatValue(2, style["DateFormat"].ToString(), style);
+                        AnalysisFormatValue(2, style["DateFormat0"].ToString(), style);
                         // Section 3 always gets an empty format here, so its keys still exist for
                         // later lookups.
                         AnalysisFormatValue(3, "", style);
@@ -284,13 +283,12 @@ namespace ObmeNix.Models
 
             string[] spKeyValue ={ "&&&", "&&&&", "&&&&&&&&&&", "&#,##0,,", "&0,,", "&&&&&&&&&&#,##0,,&&&&&&&&##0,,", "&&&&&&&&&&#,##0.00,,&&&", "&&&&&&&&&&#,##0.00,,&&&&", "&&&&&&&&&&#,##0.00,,&&&&&&&&", "&0E+00", "&#,##0.00", "&0.00%&&&&&&&&", "&#,##0;&-#,##0", "&#,##0.00;&-#,##0.00", "&#,##0_ ;&[Red]-#,##0&nbsp;", "&0.00E+00" };
 
-            // The loop bound stops one short of the array length, so the last entry of spKeyValue
-            // is never matched.
-            for (int k = 0; k < spKeyValue.Length - 1; k++)
+            // Longer entries are tested first, so a shorter entry cannot take part of a longer one.
+            Array.Sort(spKeyValue, (a, b) => b.Length.CompareTo(a.Length));
+
+            for (int k = 0; k < spKeyValue.Length; k++)
             {
-                // Entries are checked in array order and each match is removed from formatValue
-                // before the next test, so an earlier, shorter entry that is a prefix of a later
-                // one takes those characters first.
+                // Each match is removed from formatValue before the next test.
                 if (formatValue.IndexOf(spKeyValue[k]) > -1)
                 {
                     if (style.ContainsKey("Key" + i))
@@ -311,13 +309,11 @@ namespace ObmeNix.Models
             else if (mcCapital.Count == 1)
             {
                 Match mc = mcCapital[0];
-                // Cuts the two leading "@[" characters and the trailing "]" plus one more
-                // character, so for "@[DBNum2]" this yields "DBNum", not the digit.
-                string strDBNum = mc.Value.Substring(2, mc.Value.Length - 5);
+                // Takes the digit just before the closing "]", so "@[DBNum2]" yields "2".
+                string strDBNum = mc.Value.Substring(mc.Value.Length - 2, 1);
                 int k=-1;
-                // TryParse success throws here, so only a non-numeric cut-out string passes on; k
-                // is then 0 and the range check below throws for it.
-                if (int.TryParse(strDBNum,out k))
+                // A cut-out string that is not a number throws here.
+                if (!int.TryParse(strDBNum,out k))
                 {
                     throw new Exception("自定义行程格式错误，[DBNum]后面必须为数字");
                 }
@@ -363,9 +359,8 @@ namespace ObmeNix.Models
             // Only the operator characters are taken; if none is found strLet is empty and the
             // method returns false.
             string strLet = Regex.Match(expression, @"[>|<|=:]+").Value;
-            // Needs at least two digits, so a condition like ">5" gives an empty match and
-            // double.Parse throws.
-            double num = double.Parse(Regex.Match(expression, @"\d+\.?\d+").Value);
+            // Reads the first number, with or without a fractional part.
+            double num = double.Parse(Regex.Match(expression, @"\d+(\.\d+)?").Value);
 
             if (strLet == ">") { if (numValue > num) return true; else return false; }
             if (strLet == "<") { if (numValue < num) return true; else return false; }
@@ -399,9 +394,8 @@ namespace ObmeNix.Models
                 break;
             }
 
-            // The last character of formatValue is never visited, so it is not copied into
-            // newFormat.
-            for (int i = 0; i < formatValue.Length - 1; i++)
+            // Every character of formatValue is visited and copied into newFormat.
+            for (int i = 0; i < formatValue.Length; i++)
             {
 
                 if (formatValue[i] == ',')
@@ -625,9 +619,8 @@ namespace ObmeNix.Models
             if (arrValue.Length > 1)
             {
                 stringValue += "点";
-                // Stops one short of the fractional digits, so the last decimal digit is not
-                // written.
-                for (int i = 0; i < arrValue[1].Length - 1; i++)
+                // Every fractional digit is written.
+                for (int i = 0; i < arrValue[1].Length; i++)
                 {
                     stringValue += arrValue[1][i];
                 }
