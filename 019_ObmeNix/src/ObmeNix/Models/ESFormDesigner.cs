@@ -174,13 +174,7 @@ namespace ObmeNix.Models
                 JObject jObj = JObject.Parse(sJson);
 
                 List<MbPage> pageList = new List<MbPage>();
-                // With an existing scenario, its old pages are deleted first, because the whole
-                // page list is rebuilt from the posted JSON and saved in their place.
-                if (this.m_iScenarioId != 0)
-                {
-                    m_oScenarioRep.DeletePages(this.m_oScenario.ScenarioId);
-                }
-                else
+                if (this.m_iScenarioId == 0)
                 {
                     this.m_oScenario = new MbScenario();
                     this.m_oScenario.FuncId = this.m_iFuncId;
@@ -297,6 +291,12 @@ namespace ObmeNix.Models
                     pageList.Add(page);
                 }
 
+                // With an existing scenario, its old pages are deleted once the posted JSON is read,
+                // because the whole page list is rebuilt from it and saved in their place.
+                if (this.m_iScenarioId != 0)
+                {
+                    m_oScenarioRep.DeletePages(this.m_oScenario.ScenarioId);
+                }
                 this.m_oScenario.PageList = pageList;
                 // Save reports failure through the repository's ErrInfo, which is copied here so
                 // the caller sees one error text.

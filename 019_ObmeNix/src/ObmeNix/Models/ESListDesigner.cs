@@ -299,6 +299,12 @@ namespace ObmeNix.Models
 
         public bool SaveLayoutInfo(string sJson)
         {
+            MbList oCheck = new MbList();
+            if (!GetMbListFromJson(ref oCheck, sJson.Replace("Items:", "")))
+            {
+                SetErr("列表布局格式错误", CESEnum_ErrType.Custom);
+                return false;
+            }
             // An existing layout has its stored items deleted first, so the parsed items below
             // replace them rather than adding to them.
             if (GetOne() && m_oList != null)
