@@ -394,7 +394,7 @@ namespace ObmeNix.Models {
 			try {
 				// Task id and read-only state are looked up before the workbook is created,
 				// because the workbook takes TaskId.
-				_GetTaskInfo ( m_oMbFormProp.WiId );
+				_GetTaskInfo ( wiId );
 
 				innerBook = new ESWeb10.ESWeb10.EsFuncBook ( thisConn,ctx.Session,m_oMbFormProp.RtId,
 					false,null,TaskId );
