@@ -77,12 +77,13 @@ namespace ObmeNix.Models
 
             foreach (RtFld ff in t.Flds())
             {
-                // An rtfId already indexed keeps its first table and field pair, so fields of a
-                // re-added table only fill gaps and never displace an earlier mapping.
-                if (!this.RtfIndex.ContainsKey(ff.RtfId))
+                // An rtfId already indexed is removed first, so fields of a re-added table
+                // always replace an earlier mapping with the newest table and field pair.
+                if (this.RtfIndex.ContainsKey(ff.RtfId))
                 {
-                    this.RtfIndex.Add(ff.RtfId, new string[] { t.TableName, ff.FldName });
+                    this.RtfIndex.Remove(ff.RtfId);
                 }
+                this.RtfIndex.Add(ff.RtfId, new string[] { t.TableName, ff.FldName });
             }
         }
 
