@@ -385,9 +385,9 @@ namespace ObmeNix.Models
             Dictionary<string, string> picsToLocal = eSCasePic.GetPicsToLocal(picNo, text);
             if (picsToLocal.ContainsKey(picNo))
             {
-                // The extension goes into the query string; for "a1b2.jpg" the result is
-                // "/Images/tmp/a1b2?v=.jpg".
-                return "/Images/tmp/" + Path.GetFileNameWithoutExtension(picsToLocal[picNo]) + "?v=" + Path.GetExtension(picsToLocal[picNo]);
+                // The extension also goes into the query string; for "a1b2.jpg" the result is
+                // "/Images/tmp/a1b2.jpg?v=.jpg".
+                return "/Images/tmp/" + Path.GetFileName(picsToLocal[picNo]) + "?v=" + Path.GetExtension(picsToLocal[picNo]);
             }
             else
             {
@@ -408,14 +408,15 @@ namespace ObmeNix.Models
                 return "";
             }
             string text = contentInnerSpec;
-            // Both shorthand forms are reduced to bare names before splitting, while replacements
-            // below still run on the original text.
+            // Both shorthand forms are reduced to bare names in spec, while splitting and
+            // replacements below run on the original text.
             string spec = contentInnerSpec.Replace("content.Rc_id", "Rc_id").Replace("content.ASSIGN", "ASSIGN");
-            string[] array = spec.Split(new string[]
+            string[] array = contentInnerSpec.Split(new string[]
             {
+                "@fieldBegin@",
                 "@fieldEnd@"
             }, StringSplitOptions.None);
-            // Splitting on the end marker gives placeholder names at odd positions;
+            // Splitting on the begin and end markers gives placeholder names at odd positions;
             // "x@fieldBegin@A@fieldEnd@y" style text yields names at index 1, 3 and so on.
             for (int i = 1; i <= array.Length - 2; i += 2)
             {
