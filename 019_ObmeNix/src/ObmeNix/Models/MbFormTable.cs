@@ -484,9 +484,16 @@ namespace ObmeNix.Models
         /// <returns></returns>
         public int InsertRow(int at, bool before = true, int num = 1)
         {
-            // Only the data table gets the new records; the per-record UI lists are not shifted,
-            // so their indexes can stop matching the records.
-            return m_oDt.InsertNewEmptyRecord(at, before, num);
+            // The data table gets the new records, and the per-record UI lists get template
+            // entries at the same place, so their indexes keep matching the records.
+            int r = m_oDt.InsertNewEmptyRecord(at, before, num);
+            foreach (RtFld f in Flds())
+            {
+                List<FldUiProp> props = m_hUiProp[f.FldName];
+                if (num > 0 && r <= props.Count)
+                    props.InsertRange(r, Enumerable.Repeat(f.UiProp, num));
+            }
+            return r;
         }
 
         /// <summary>
@@ -496,9 +503,15 @@ namespace ObmeNix.Models
         /// <param name="num"></param>
         public void RemoveRow(int at, int num = 1)
         {
-            // As with insert, the UI prop lists keep their entries and can drift out of step with
+            // As with insert, the UI prop lists drop the same entries so they stay in step with
             // the records.
             m_oDt.RemoveRecord(at, num);
+            foreach (RtFld f in Flds())
+            {
+                List<FldUiProp> props = m_hUiProp[f.FldName];
+                if (num > 0 && at >= 0 && at < props.Count)
+                    props.RemoveRange(at, Math.Min(num, props.Count - at));
+            }
         }
 
         /// <summary>
