@@ -226,8 +226,9 @@ namespace ObmeNix.Models
                 if (chart.Exchange != 1)
                 {
                     // With Exchange other than 1, each NAMEVALUE item becomes one slice read from
-                    // the first row only; an empty table makes dt.Rows[0] throw.
-                    series.AddRange(chart.Items.Where(t => t.Type == "NAMEVALUE").Select(t => new { name = t.Title, value = dt.Rows[0][fieldsmap[t.RtfId]].ToString() }).ToArray());
+                    // the first row only; an empty table gives no slices.
+                    if (dt.Rows.Count > 0)
+                        series.AddRange(chart.Items.Where(t => t.Type == "NAMEVALUE").Select(t => new { name = t.Title, value = dt.Rows[0][fieldsmap[t.RtfId]].ToString() }).ToArray());
                     legend.data.AddRange(series.Select(n => (string)n.name).ToArray());
                 }
                 else
@@ -322,7 +323,7 @@ namespace ObmeNix.Models
             var target2 = new
             {
                 title = new { text = chart.ShowTitle == 1 ? chart.Title : "" },
-                tooltip = legend2,
+                legend = legend2,
                 xAxis,
                 yAxis,
                 series = xAxisData.ToArray()
