@@ -45,7 +45,7 @@ namespace ObmeNix.Models
             // Escaped "\." and "\[" are unescaped before splitting, but replacement still runs on
             // the original text.
             string s1 = contentInnerSpec.Replace(@"\.", @".").Replace(@"\[", "[");
-            string[] arr = s1.Split(new string[] { "[" }, StringSplitOptions.None);
+            string[] arr = s1.Split(new string[] { "[", "]" }, StringSplitOptions.None);
             string c_value, c_source;
             int iAttrIx;
             string sAttrName;
@@ -56,6 +56,10 @@ namespace ObmeNix.Models
             for (int k = 1; k <= arr.Length - 2; k += 2)
             {
                 c_value = arr[k];
+                if (c_value.IndexOf('.') < 0)
+                {
+                    continue;
+                }
                 //检查开始是否为数字
                 if (IsNumeric(c_value.Split('.')[1]))
                 {
