@@ -32,6 +32,7 @@ namespace ObmeNix.Models
         // 微信公众号 (019's official-account cache and API callers)
         public static WxApiCaller wxApiCaller = new WxApiCaller();
         private static Dictionary<string, WxApiCaller> m_hWxApiCallers = new Dictionary<string, WxApiCaller>();
+        private static readonly object m_oCacheLock = new object();
         /// <summary>
         /// WxAppId----EsWxMp
         /// </summary>
@@ -132,14 +133,17 @@ namespace ObmeNix.Models
             EsWxMp oMp = (EsWxMp)m_hWxMps[WxAppId];
             // A caller built once is reused, so replacing the account with AddWxMp does not change
             // an existing caller's secret or token.
-            if (m_hWxApiCallers.ContainsKey(WxAppId))
+            lock (m_oCacheLock)
             {
-                wxApiCaller = m_hWxApiCallers[WxAppId];
-                return;
+                if (m_hWxApiCallers.ContainsKey(WxAppId))
+                {
+                    wxApiCaller = m_hWxApiCallers[WxAppId];
+                    return;
+                }
+                WxApiCaller apiCaller = new WxApiCaller(WxAppId, oMp.WxAppSecret, oMp.Token, oMp.EncodingAESKey);
+                m_hWxApiCallers.Add(WxAppId, apiCaller);
+                wxApiCaller = apiCaller;
             }
-            WxApiCaller apiCaller = new WxApiCaller(WxAppId, oMp.WxAppSecret, oMp.Token, oMp.EncodingAESKey);
-            m_hWxApiCallers.Add(WxAppId, apiCaller);
-            wxApiCaller = apiCaller;
         }
         /// <summary>
         /// 获取静态连接 
@@ -209,18 +213,19 @@ namespace ObmeNix.Models
             // Helpers are shared per corpId plus secret, not per agent: two agents with the same
             // corp and secret get the first one created, with that agent's id and token.
             string helperKey = corpId + secret;
-            // The check and the Add below are not locked, so two first requests together can both
-            // build a helper, and the second Add throws on the duplicate key.
-            if (m_hWxHelpers.ContainsKey(helperKey)) return m_hWxHelpers[helperKey];
+            lock (m_oCacheLock)
+            {
+                if (m_hWxHelpers.ContainsKey(helperKey)) return m_hWxHelpers[helperKey];
 
-            WxHelper wxhelper = new WxHelper();
-            // Both Init calls are needed: the first sets credentials and the agent, the second
-            // sets the callback token and AES key.
-            wxhelper.Init(corpId, secrets, agentId);
-            wxhelper.Init(app.Token, app.EncodingAESKey, corpId);
-            m_hWxHelpers.Add(helperKey, wxhelper);
+                WxHelper wxhelper = new WxHelper();
+                // Both Init calls are needed: the first sets credentials and the agent, the second
+                // sets the callback token and AES key.
+                wxhelper.Init(corpId, secrets, agentId);
+                wxhelper.Init(app.Token, app.EncodingAESKey, corpId);
+                m_hWxHelpers.Add(helperKey, wxhelper);
 
-            return wxhelper;
+                return wxhelper;
+            }
         }
         #endregion
 
@@ -274,13 +279,16 @@ namespace ObmeNix.Models
             // The key leaves out appKey, so two apps that share corp and secret but differ in
             // appKey get the same helper.
             string helperKey = corpId + secret;
-            if (m_hDingHelpers.ContainsKey(helperKey)) return m_hDingHelpers[helperKey];
+            lock (m_oCacheLock)
+            {
+                if (m_hDingHelpers.ContainsKey(helperKey)) return m_hDingHelpers[helperKey];
 
-            DingHelper dingHelper = new DingHelper();
-            dingHelper.Init(corpId, secret, agentId, appKey);
-            m_hDingHelpers.Add(helperKey, dingHelper);
+                DingHelper dingHelper = new DingHelper();
+                dingHelper.Init(corpId, secret, agentId, appKey);
+                m_hDingHelpers.Add(helperKey, dingHelper);
 
-            return dingHelper;
+                return dingHelper;
+            }
         }
 
         #endregion

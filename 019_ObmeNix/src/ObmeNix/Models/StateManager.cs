@@ -22,6 +22,7 @@ namespace ObmeNix.Models
         public static string AppRoot { get; set; }
         public static WxApiCaller wxApiCaller = new WxApiCaller();
         private static Dictionary<string, WxApiCaller> m_hWxApiCallers = new Dictionary<string, WxApiCaller>();
+        private static readonly object m_oCacheLock = new object();
 
         private static ESServerInfo m_oServerInfo = new ESServerInfo();
         public static ESServerInfo ServerInfo
@@ -107,14 +108,17 @@ namespace ObmeNix.Models
             EsWxMp oMp = (EsWxMp)m_hWxMps[WxAppId];
             // A caller built once is reused, so replacing the account with AddWxMp does not change
             // an existing caller's secret or token.
-            if (m_hWxApiCallers.ContainsKey(WxAppId))
+            lock (m_oCacheLock)
             {
-                wxApiCaller = m_hWxApiCallers[WxAppId];
-                return;
+                if (m_hWxApiCallers.ContainsKey(WxAppId))
+                {
+                    wxApiCaller = m_hWxApiCallers[WxAppId];
+                    return;
+                }
+                WxApiCaller apiCaller = new WxApiCaller(WxAppId, oMp.WxAppSecret, oMp.Token, oMp.EncodingAESKey);
+                m_hWxApiCallers.Add(WxAppId, apiCaller);
+                wxApiCaller = apiCaller;
             }
-            WxApiCaller apiCaller = new WxApiCaller(WxAppId, oMp.WxAppSecret, oMp.Token, oMp.EncodingAESKey);
-            m_hWxApiCallers.Add(WxAppId, apiCaller);
-            wxApiCaller = apiCaller;
         }
 
         /// <summary>
@@ -140,20 +144,23 @@ namespace ObmeNix.Models
             // The key is corpId followed by secret. Agents with the same corp and secret share the
             // helper built for whichever agentId asked first.
             var tmpKey = corpId + secret;
-            if (m_hWxHelpers.ContainsKey(tmpKey))
+            lock (m_oCacheLock)
             {
-                return m_hWxHelpers[tmpKey];
+                if (m_hWxHelpers.ContainsKey(tmpKey))
+                {
+                    return m_hWxHelpers[tmpKey];
+                }
+
+                WxHelper wxHelper = new WxHelper();
+                // Both Init overloads are needed. The first sets the corp, secrets and agent, and the
+                // second sets the token and AES key.
+                wxHelper.Init(corpId, secrets, agentId);
+                wxHelper.Init( oMp.Token, oMp.EncodingAESKey, corpId);
+
+                m_hWxHelpers.Add(tmpKey, wxHelper);
+
+                return wxHelper;
             }
-
-            WxHelper wxHelper = new WxHelper();
-            // Both Init overloads are needed. The first sets the corp, secrets and agent, and the
-            // second sets the token and AES key.
-            wxHelper.Init(corpId, secrets, agentId);
-            wxHelper.Init( oMp.Token, oMp.EncodingAESKey, corpId);
-
-            m_hWxHelpers.Add(tmpKey, wxHelper);
-
-            return wxHelper;
         }
 
         /// <summary>
@@ -170,16 +177,19 @@ namespace ObmeNix.Models
                 // The key is the app id followed by its secret, so changing the secret creates a
                 // new helper while the old one stays cached.
                 var tmpKey = wxAppId + wxAppSecret;
-            if (m_hWxHelpers.ContainsKey(tmpKey))
+            lock (m_oCacheLock)
             {
-                return m_hWxHelpers[tmpKey];
+                if (m_hWxHelpers.ContainsKey(tmpKey))
+                {
+                    return m_hWxHelpers[tmpKey];
+                }
+
+                WxHelper wxHelper = new WxHelper();
+                wxHelper.InitMp(wxAppId, wxAppSecret);
+                m_hWxHelpers.Add(tmpKey, wxHelper);
+
+                return wxHelper;
             }
-
-            WxHelper wxHelper = new WxHelper();
-            wxHelper.InitMp(wxAppId, wxAppSecret);
-            m_hWxHelpers.Add(tmpKey, wxHelper);
-
-            return wxHelper;
         }
 
         /// <summary>
