@@ -328,13 +328,13 @@ namespace ObmeNix.Models
             switch (wxMsg.Content)
             {
                 case "你好":
-                    rs = ReturnTextMsg("[你好，我们正在测试中！]" + wxMsg.Content, toUser, wxMsg.FromUserName);
+                    rs = ReturnTextMsg("[你好，我们正在测试中！]" + wxMsg.Content, toUser, wxMsg.ToUserName);
                     break;
                 case "图片":
                     rs = ReturnMaterialMsg(toUser);
                     break;
                 default:
-                    rs = ReturnTextMsg("Test:你好，我们正在测试中！", toUser, wxMsg.FromUserName);
+                    rs = ReturnTextMsg("Test:你好，我们正在测试中！", toUser, wxMsg.ToUserName);
                     break;
             }
 
