@@ -130,6 +130,7 @@ namespace ObmeNix.Models
                     else
                     {
                         StateManager.log.log("GetAccessToken出错 errcode="+ jObj["errcode"].ToString()+" errmsg="+ jObj["errmsg"].ToString());
+                        return false;
                     }
                 }
                 else
@@ -176,6 +177,7 @@ namespace ObmeNix.Models
                 else
                 {
                     StateManager.log.log("GetAccessToken出错 errcode=" + jObj["errcode"].ToString() + " errmsg=" + jObj["errmsg"].ToString());
+                    return false;
                 }
                 return true;
             }
@@ -262,9 +264,8 @@ namespace ObmeNix.Models
                 StateManager.log.log("GetOpenId error:" + jObj["errmsg"].ToString());
                 return "";
             }
-            // The field name is case-sensitive. A reply without "UserId" throws here, and that
-            // exception is not caught in this method.
-            string sUserId = jObj["UserId"].ToString();
+            // The field name is case-sensitive. A reply without "UserId" returns an empty string.
+            string sUserId = jObj["UserId"]?.ToString() ?? "";
             return sUserId;
         }
 
@@ -297,7 +298,17 @@ namespace ObmeNix.Models
         {
             errcode = 0;
             errmsg = "";
-            var jObj = Newtonsoft.Json.Linq.JObject.Parse(result);
+            Newtonsoft.Json.Linq.JObject jObj;
+            try
+            {
+                jObj = Newtonsoft.Json.Linq.JObject.Parse(result);
+            }
+            catch (Exception)
+            {
+                errcode = -1;
+                errmsg = result;
+                return;
+            }
             if(jObj["errcode"]==null)
             {
                 errcode = -1;
@@ -331,6 +342,7 @@ namespace ObmeNix.Models
             // FirstChild is the root of the decrypted XML, and its child elements are looked up by
             // name.
             XmlNode info = xml.FirstChild;
+            msg.MsgType = info["MsgType"].InnerText;
             if (msg.MsgType == "event")
             {
                 msg.Event = info["Event"].InnerText;
@@ -413,7 +425,11 @@ namespace ObmeNix.Models
             }
             
             string result = WebUtility.GetData(ref m_err, sUrl);
-            // An empty reply makes Parse throw, and this method does not catch that exception.
+            // An empty reply returns false before parsing.
+            if (string.IsNullOrEmpty(result))
+            {
+                return false;
+            }
             var jObj = Newtonsoft.Json.Linq.JObject.Parse(result);
             int iErrcode = (int)jObj["errcode"];
             string sErrmsg = jObj["errmsg"].ToString();
