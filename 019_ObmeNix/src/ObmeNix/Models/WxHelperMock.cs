@@ -338,8 +338,12 @@ namespace ObmeNix.Models
                 sResult = @"{""errcode"":0,""errmsg"":""ok"",""userlist"":[{""userid"":""DemoUser01"",""name"":""网站部"",""department"":[18],""position"":""网站开发人员"",""mobile"":""13800000000"",""gender"":""1"",""email"":""demouser01@corp.example"",""weixinid"":""DemoUser01"",""avatar"":""http://203.0.113.10/icsoc-apply/File/2017-05-28/7408e144-8502-466b-93d3-b238a1857581.jpg"",""status"":1,""extattr"":{""attrs"":[]}},{""userid"":""DemoUser02"",""name"":""网站部"",""department"":[18],""position"":""网站开发人员"",""mobile"":""13800000010"",""gender"":""1"",""email"":""demouser02@corp.example"",""weixinid"":""DemoUser02"",""avatar"":""http://203.0.113.10/icsoc-apply/File/2017-09-29/e09b69a2-f58a-41e8-96c1-3636db96ca98.jpg"",""status"":1,""extattr"":{""attrs"":[]}},{""userid"":""DemoUser03"",""name"":""网站部"",""department"":[18],""position"":""网站开发负责人"",""mobile"":""13800000022"",""gender"":""1"",""email"":""demouser03@corp.example"",""weixinid"":""DemoUser03"",""avatar"":""http://203.0.113.10/icsoc-apply/File/2017-09-30/3b2e8f53-ba87-4dbc-acac-8db16c4bfcf0.jpg"",""status"":1,""extattr"":{""attrs"":[]}},{""userid"":""DemoUser04"",""name"":""市场部"",""department"":[3],""position"":""官微开发负责人"",""mobile"":""15899999999"",""gender"":""2"",""email"":""demouser04@corp.example"",""weixinid"":""DemoUser04"",""avatar"":""http://203.0.113.10/icsoc-apply/File/2017-09-30/e57cc9a1-09b9-431d-abc1-8e8f29588ea9.jpg"",""status"":1,""extattr"":{""attrs"":[]}},{""userid"":""DemoUser05"",""name"":""市场部"",""department"":[3],""position"":""策划"",""mobile"":""12800000000"",""gender"":""1"",""email"":""demouser05@corp.example"",""weixinid"":""DemoUser03"",""avatar"":""http://203.0.113.10/icsoc-apply/File/2017-09-30/3b2e8f53-ba87-4dbc-acac-8db16c4bfcf0.jpg"",""status"":1,""extattr"":{""attrs"":[]}},{""userid"":""DemoUser06"",""name"":""市场部"",""department"":[3],""position"":""文案"",""mobile"":""12000000000"",""gender"":""2"",""email"":""demouser06@corp.example"",""weixinid"":""DemoUser04"",""avatar"":""http://203.0.113.10/icsoc-apply/File/2017-09-30/e57cc9a1-09b9-431d-abc1-8e8f29588ea9.jpg"",""status"":1,""extattr"":{""attrs"":[]}}]}";
             }
 
-            // For any other deptId, sResult is still empty here. JObject.Parse throws on empty
-            // text, and this method has no catch, so the exception reaches the caller.
+            // For any other deptId, sResult is still empty here, so an empty string is returned
+            // before parsing.
+            if (String.IsNullOrEmpty(sResult))
+            {
+                return "";
+            }
             JObject json = JObject.Parse(sResult);
             int code = (int)json["errcode"];
             if (code != 0)
