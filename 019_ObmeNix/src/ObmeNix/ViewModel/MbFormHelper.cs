@@ -102,7 +102,7 @@ namespace ObmeNix.ViewModel
 							if(requestForm.AllKeys.Contains(fmkey + "_multifile")) {
 								string json = requestForm["tableRow"];
 								string kk = requestForm[fmkey + "_kk"];
-								_UpdateMultiFileFld(fm, fld.RtfId, 0, kk, json);
+								_UpdateMultiFileFld(fm, fld.RtfId, 0, json, kk);
 							}
 						} else if(requestForm.AllKeys.Contains(fmkey)) {
 							careValue = requestForm[fmkey];
@@ -127,7 +127,7 @@ namespace ObmeNix.ViewModel
 							if(requestForm.AllKeys.Contains(fmkey + "_multifile")) {
 								string json = requestForm["tableRow"];
 								string kk = requestForm[fmkey + "_kk"];
-								_UpdateMultiFileFld(fm, fld.RtfId, rowIdx, kk, json);
+								_UpdateMultiFileFld(fm, fld.RtfId, rowIdx, json, kk);
 							}
 						} else if(requestForm.AllKeys.Contains(fmkey)) {
 							careValue = requestForm[fmkey];
