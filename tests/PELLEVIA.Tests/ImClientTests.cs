@@ -131,9 +131,29 @@ namespace ES_Tests
                 }
                 else if (((RichTextBox)Field(chat, "rtxRec")).Text.Contains("see you there"))
                 {
+                    if (shown == null)
+                    {
+                        // The next answer reaches the client in two reads that split a character of its sender's name.
+                        cMsgInfoNew next = new cMsgInfoNew();
+                        next.MsgInfo.ESop = CESEnum_IMesop.esopImMsg;
+                        next.MsgInfo.SourceType = CESEnum_ImQSourceType.imMsg;
+                        next.MsgInfo.FromDisp = "王小明";
+                        next.MsgInfo.Body = new RichTextBox { Text = "OK" }.Rtf;
+                        next.UserInfo.Uid = friend.Id.ToString();
+                        next.UserInfo.UserName = friend.Name;
+                        string xml = next.ToXml();
+                        byte[] bytes = Encoding.UTF8.GetBytes(xml);
+                        int cut = Encoding.UTF8.GetByteCount(xml.Substring(0, xml.IndexOf("王"))) + 1;
+                        new Thread(() =>
+                        {
+                            client.Send(bytes, cut, SocketFlags.None);
+                            Thread.Sleep(500);
+                            client.Send(bytes, cut, bytes.Length - cut, SocketFlags.None);
+                        }) { IsBackground = true }.Start();
+                    }
                     shown = ((RichTextBox)Field(chat, "rtxRec")).Text;
                 }
-                if (shown != null || DateTime.Now > deadline)
+                if ((shown != null && shown.Contains("王小明")) || DateTime.Now > deadline)
                 {
                     timer.Stop();
                     Call(main, "reLoginItem_Click", main, EventArgs.Empty);
@@ -153,6 +173,7 @@ namespace ES_Tests
             Assert.Contains("Lunch at noon?", sent.MsgInfo.Body);
             Assert.NotNull(shown);
             Assert.Contains("Lunch at noon?", shown);
+            Assert.Contains("王小明", shown);
             cMsgInfoNew logout = null;
             while (received.TryTake(out logout, 5000) && logout.MsgInfo.ESop != CESEnum_IMesop.esopLogout) { }
             Assert.NotNull(logout);
