@@ -6,7 +6,7 @@ namespace EsWeb.Tests
 {
     /// <summary>
     /// The modules' pages: an open-API key saved (ModuleController, api/Module/…) that the web API then takes, and a
-    /// class of the standard lists (ComponentController, api/Component/…) saved into the tree and deleted.
+    /// class of the standard lists (ComponentController, api/Component/…) saved into the tree and the components' menu, and deleted.
     /// </summary>
     [Collection("site")]
     public class ModuleTests
@@ -39,6 +39,17 @@ namespace EsWeb.Tests
             Assert.True(node != null, tree.ToString());
             LoggedIn.Ok(web.Post("api/Component/DeleteStdClass", new { id = (int)node["Id"] }));
             Assert.DoesNotContain(LoggedIn.Ok(web.Get("api/Component/GetStdClassTree?stdType=0"))["tree"], n => (string)n["Name"] == name);
+        }
+
+        /// <summary>The standard components' menu (GetStdMenu) holds a class saved for a kind under that kind's root.</summary>
+        [Fact]
+        public void TheStandardComponentsMenuHoldsASavedClassUnderItsKind()
+        {
+            var web = new LoggedIn(m_site, m_site.NewUserInRole("Pw-12345", "Administrators"));
+            string name = m_site.Unique("Lists");
+            LoggedIn.Ok(web.Post("api/Component/SaveStdClass", new { name, parent = 0, type = 5 }));
+            JToken root = LoggedIn.Ok(web.Get("api/Component/GetStdMenu")).Single(r => (string)r["Id"] == "StdList");
+            Assert.Contains(root["Children"], c => (string)c["Name"] == name);
         }
     }
 }
