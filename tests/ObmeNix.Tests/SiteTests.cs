@@ -310,6 +310,9 @@ namespace ObmeNix.Tests
                 string saved = site.Pages.Post("FormLayout/SaveFormDesigner", func + "&scenarioShowType=0&sJson=" + Uri.EscapeDataString(Layout(title, title + " range")));
                 Assert.True(saved.Contains("\"errCode\":0"), saved);
             }
+            // A layout that can't be read (a page without its ranges) is refused and leaves the saved pages.
+            string refused = site.Pages.Post("FormLayout/SaveFormDesigner", func + "&scenarioShowType=0&sJson=" + Uri.EscapeDataString("{\"p1\":{\"pageTitle\":\"Broken\",\"pageOrder\":1}}"));
+            Assert.False(refused.Contains("\"errCode\":0"), refused);
             string page = site.Pages.Get("FormLayout/FormDesign?mpId=0&" + func);
             Assert.True(page.StartsWith("200") && page.Contains("Second page range") && page.Contains("Amount"), page);
             Assert.DoesNotContain("First page", page);
