@@ -54,13 +54,13 @@ namespace EsWeb.Tests
             Assert.Null(m_site.Scalar("select UserId from ES_User where UserLogin = '" + login + "'"));
         }
 
-        JObject Mcp(HttpMethod method, string action, string token = null)
+        JObject Mcp(HttpMethod method, string action, string token = null, object body = null)
         {
             using (var c = m_site.Client())
             {
                 var req = new HttpRequestMessage(method, "api/mcp/" + action);
                 if (token != null) req.Headers.Add("Authorization", "Bearer " + token);
-                if (method == HttpMethod.Post) req.Content = new StringContent("{}", Encoding.UTF8, "application/json");
+                if (method == HttpMethod.Post) req.Content = new StringContent(JsonConvert.SerializeObject(body ?? new { }), Encoding.UTF8, "application/json");
                 return JObject.Parse(c.SendAsync(req).Result.Content.ReadAsStringAsync().Result);
             }
         }
@@ -74,6 +74,18 @@ namespace EsWeb.Tests
             Assert.True((int?)r["errcode"] == 0, r.ToString());
             Assert.Equal(Site.AppDb, (string)r["data"]["db"]);
             Assert.True((bool)r["data"]["isAdmin"]);
+        }
+
+        /// <summary>LoginBySes turns a session of the site's login into a token whose calls reach the session's application.</summary>
+        [Fact]
+        public void McpLoginBySesGivesATokenForTheSessionsApplication()
+        {
+            CLDBCommon.CESTypeConnState_LoginInfo li = new LoggedIn(m_site, m_site.NewUser("Pw-12345")).Conn.m_stateForEsCore3.loginInfo;
+            JObject r = Mcp(HttpMethod.Post, "LoginBySes", body: new { ses = Site.AppDb + ":" + li.sesId + ":" + ES_Pub_Functions.DBHelper.SM3(li.authToken) });
+            Assert.True((int?)r["errcode"] == 0, r.ToString());
+            JObject me = Mcp(HttpMethod.Get, "WhoAmI", (string)r["access_token"]);
+            Assert.True((int?)me["errcode"] == 0, me.ToString());
+            Assert.Equal(Site.AppDb, (string)me["data"]["db"]);
         }
 
         /// <summary>The MCP endpoints refuse a call without a token, with a token the site didn't sign, and one of a user who doesn't exist.</summary>
