@@ -39,6 +39,18 @@ namespace EsWeb.Tests
             Assert.Contains(log["list"], l => (string)l["UserName"] == admin.Name);
         }
 
+        /// <summary>Imported roles (ImportRoles): a role whose superior is imported in the same list gets that role's new id as its superior.</summary>
+        [Fact]
+        public void AnImportedRoleGetsItsImportedSuperiorRole()
+        {
+            var web = new LoggedIn(m_site, m_site.NewUserInRole("Pw-12345", "Administrators"));
+            string boss = m_site.Unique("Heads"), staff = m_site.Unique("Staff");
+            LoggedIn.Ok(web.Post("api/SysManage/ImportRoles", new { postJson = Newtonsoft.Json.JsonConvert.SerializeObject(new[] {
+                new { Name = boss, Description = "", SuperRoleName = "" }, new { Name = staff, Description = "", SuperRoleName = boss } }) }));
+            Assert.Equal(System.Convert.ToInt32(m_site.Scalar("select RoleId from ES_Role where RoleName = '" + boss + "'")),
+                System.Convert.ToInt32(m_site.Scalar("select SuperRoleId from ES_Role where RoleName = '" + staff + "'")));
+        }
+
         /// <summary>A user who is no administrator is refused the administration (AuthAttribute's roles).</summary>
         [Fact]
         public void AUserWhoIsNoAdministratorIsRefused()
