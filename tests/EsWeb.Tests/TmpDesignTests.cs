@@ -42,5 +42,22 @@ namespace EsWeb.Tests
             Assert.Equal("Article", (string)fld["Alias"]);
             Assert.True((bool)fld["NotNull"]);
         }
+
+        /// <summary>Editing a table's link fields (SaveAttchJoinFields) changes them and leaves its other attached fields in place.</summary>
+        [Fact]
+        public void EditingALinkFieldKeepsTheTablesOtherAttachedFields()
+        {
+            ESUser designer = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(designer), ref table);
+            Site.Exec(m_site.Dba(), "insert into ES_DesignAcl (UserId, ObjId, Dgn) values (" + designer.Id + ", " + t.ObjId + ", 1)");
+            var web = new LoggedIn(m_site, designer);
+            LoggedIn.Ok(web.Post("api/TmpDesign/SaveAttchComputeField", new { id = 0, rttId = table.Id, name = "Total", expr = "1 + 2" }));
+            LoggedIn.Ok(web.PostJson("api/TmpDesign/SaveAttchJoinFields", new { id = 0, rttId = table.Id, dt = table.Name, flds = new[] { new { Name = "Linked", Expr = "2 + 3" } } }));
+            object linkId = m_site.Scalar("select Id from ES_AttchFld where RttId = " + table.Id + " and Name = 'Linked'");
+
+            LoggedIn.Ok(web.PostJson("api/TmpDesign/SaveAttchJoinFields", new { id = linkId, rttId = table.Id, dt = table.Name, flds = new[] { new { Name = "Linked2", Expr = "2 + 3" } } }));
+            Assert.Equal("Linked2,Total", m_site.Scalar("select string_agg(Name, ',' order by Name) from ES_AttchFld where RttId = " + table.Id));
+        }
     }
 }
