@@ -40,7 +40,7 @@ namespace ES_Tests
         {
             EsWxQryManager m = new EsWxQryManager(EsDatabase.AppDb);
             EsWxQry q = new EsWxQry { QryName = db.Unique("q"), DtName = table.Name };
-            q.FldList = new List<EsWxQryFld> { new EsWxQryFld { FldName = "Item", RealName = "Item", Checked = true, IsFilter = true } };
+            q.FldList = new List<EsWxQryFld> { new EsWxQryFld { FldName = "Item", RealName = "Item", Checked = true, IsFilter = true, OrdType = (int)CESEnum_OrdType.eOrderByAsc } };
             Assert.True(m.Save(q, st), m.Err.ErrDescription);
             Assert.False(string.IsNullOrEmpty(q.Spec));
             int id = m.GetAll("QryName=@n", new { n = q.QryName }).Single().Id;
@@ -57,6 +57,15 @@ namespace ES_Tests
             DataTable found = m.DoQry(id, "nan", 10, ref pageNo, ref pageCount, ref total, ref q, ref s);
             Assert.Equal(1, total);
             Assert.Equal("Banana", found.Rows[0][0].ToString());
+
+            // One row a page, in the query's order: the first page, a middle one and the last.
+            EsDatabase.Exec(db.Dba(), "insert into " + table.Name + " (Item) values ('Cherry')");
+            string[] items = { "Apple", "Banana", "Cherry" };
+            for (int page = 1; page <= items.Length; page++)
+            {
+                pageNo = page;
+                Assert.Equal(items[page - 1], m.DoQry(id, "", 1, ref pageNo, ref pageCount, ref total, ref q, ref s).Rows[0][0].ToString());
+            }
         }
 
         [Fact]
