@@ -73,12 +73,13 @@ namespace ES_Tests
         {
             EsWxReplyRuleManager m = new EsWxReplyRuleManager(EsDatabase.AppDb);
             EsWxReplyRule r = new EsWxReplyRule { Name = db.Unique("r"), Dts = table.Name, ReplyContent = "Item:【Item】" };
-            r.FillList = new List<EsWxReplyFill> { new EsWxReplyFill { Name = "Item", Expr = table.Name + ".Item" } };
+            // An item left without an expression is no column of the rule's query.
+            r.FillList = new List<EsWxReplyFill> { new EsWxReplyFill { Name = "Item", Expr = table.Name + ".Item" }, new EsWxReplyFill { Name = "Note" } };
             Assert.True(m.Save(r, st), m.Err.ErrDescription);
 
             EsWxReplyRule read = m.GetOne(m.GetAll("Name=@n", new { n = r.Name }).Single().Id);
             Assert.NotNull(read);
-            Assert.Equal("Item", read.FillList.Single().Name);
+            Assert.Equal(new[] { "Item", "Note" }, read.FillList.Select(f => f.Name).OrderBy(n => n));
             string reply = m.Execute(read, "");
             Assert.Equal(new[] { "Item:Apple", "Item:Banana" },
                 reply.Split(new[] { "@_@" }, StringSplitOptions.RemoveEmptyEntries).OrderBy(v => v));
