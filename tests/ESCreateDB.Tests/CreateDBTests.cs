@@ -89,7 +89,7 @@ public class CreateDBTests : IDisposable
     }
 
     /// <summary>A new install over the one before it, answering the drop dialog with or without a backup.</summary>
-    private ToolHost Reinstall(bool backup)
+    private ToolHost Reinstall(bool backup, string path = null)
     {
         using (Run(false, "0"))
         {
@@ -102,6 +102,7 @@ public class CreateDBTests : IDisposable
             {
                 ToolHost.Get<RadioButton>(f, "rdoDropDB").Checked = true;
                 ToolHost.Get<CheckBox>(f, "chkBackUp").Checked = backup;
+                if (path != null) ToolHost.Get<TextBox>(f, "txtPath").Text = path;
                 ToolHost.Call(f, "btnOK_Click");
                 if (!f.IsDisposed) f.Close();
             };
@@ -131,6 +132,16 @@ public class CreateDBTests : IDisposable
         using (ToolHost host = Reinstall(true))
         {
             Assert.Contains("未实现", string.Join("\n", host.Shown));
+        }
+        Assert.Equal(3, OldDatabases());
+    }
+
+    [Fact]
+    public void ABackupWithABlankFolderIsRefusedAndDropsNothing()
+    {
+        using (ToolHost host = Reinstall(true, "   "))
+        {
+            Assert.Contains("请选择数据库备份目录", string.Join("\n", host.Shown));
         }
         Assert.Equal(3, OldDatabases());
     }
