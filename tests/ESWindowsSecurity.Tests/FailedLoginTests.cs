@@ -60,6 +60,18 @@ public class FailedLoginTests
     }
 
     [Fact]
+    public void AnAddressThatTheRuleHoldsAloneStaysBlockedWhenItIsBlockedAgain()
+    {
+        NewLog();
+        // The rule as the firewall reads it back after an earlier run blocked this one address.
+        ESWindowDefender.DeleteRule();
+        new NetFwTypeLib.FwPolicy2().Rules.Add(new NetFwTypeLib.FwRule { Name = ESWindowDefender.kRuleName, RemoteAddresses = "10.7.7.7/255.255.255.255" });
+        WriteFailedLogin("10.7.7.7", AppSetting.loginFailNumber);
+
+        Assert.Contains(",10.7.7.7,", ScanHistory());
+    }
+
+    [Fact]
     public void WhiteListedAddressAndFailuresFartherApartThanTheTimeSpanAreNotBlocked()
     {
         string dir = NewLog();
