@@ -72,6 +72,21 @@ namespace EsWeb.Tests
 
             Site.Exec(m_site.Dba(), "update ES_WorkItem set State = " + (int)CESEnum_wiState.wiState_Com + " where WiId = '" + wiId + "'");
             Assert.Equal(1, (int)LoggedIn.Ok(web.Get("api/Form/GetInitTbls?rtId=" + t.RtId))["totalRec"]);
+
+            // A sheet of initial data is read whole also when a column's head is a number (ExcelHelper.ReadExcel).
+            int tblId = (int)page["tbls"][0]["Id"];
+            var book = new NPOI.XSSF.UserModel.XSSFWorkbook();
+            ISheet sheet = book.CreateSheet("Sheet1");
+            IRow head = sheet.CreateRow(0);
+            head.CreateCell(0).SetCellValue("Item");
+            head.CreateCell(1).SetCellValue(2024);
+            IRow row = sheet.CreateRow(1);
+            row.CreateCell(0).SetCellValue("Bolts");
+            row.CreateCell(1).SetCellValue(7);
+            using (var file = System.IO.File.Create(System.IO.Path.Combine(web.Conn.m_stateForEsCore3.loginInfo.workDir, "init.xlsx")))
+                book.Write(file);
+            JToken read = LoggedIn.Ok(web.Post("api/Form/GetExcelData", new { rtId = t.RtId, key = "init.xlsx", tblId, mainId = tblId, fillerFld = "" }));
+            Assert.Equal(1, (int)read["recsSetupTotal"]);
         }
     }
 }
