@@ -39,5 +39,26 @@ namespace EsWeb.Tests
             Assert.Contains("cESM.CaseNew", (string)r["msg"]);
             Assert.Contains("table ''", (string)r["msg"]);
         }
+
+        /// <summary>
+        /// A form table's rows keep their own field properties when the form grows the table (RecordNum, as the
+        /// form's load does) and when rows are inserted and removed.
+        /// </summary>
+        [Fact]
+        public void RowsKeepTheirFieldPropertiesWhenTheTableGrowsAndRowsAreInsertedOrRemoved()
+        {
+            var table = new EsWeb.Models.MbFormTable();
+            table.SetTable(1, "Orders", true);
+            table.AddField(new EsWeb.Models.RtFld { RtfId = 5, FldName = "Item" });
+            table.RecordNum = 2;
+            Assert.NotNull(table.GetFldUiProp("Item", 1));
+
+            var locked = new EsWeb.Models.FldUiProp { Readonly = true };
+            table.SetFldUiProp("Item", 1, locked);
+            table.InsertRow(0);
+            Assert.Same(locked, table.GetFldUiProp("Item", 2));
+            table.RemoveRow(0);
+            Assert.Same(locked, table.GetFldUiProp("Item", 1));
+        }
     }
 }
