@@ -88,5 +88,29 @@ namespace EsWeb.Tests
             JToken read = LoggedIn.Ok(web.Post("api/Form/GetExcelData", new { rtId = t.RtId, key = "init.xlsx", tblId, mainId = tblId, fillerFld = "" }));
             Assert.Equal(1, (int)read["recsSetupTotal"]);
         }
+
+        /// <summary>
+        /// A form's cells show their values in the template's custom formats (ESFormat over the sts of the template's
+        /// WebContent): scientific numbers, and times on a 24-hour or, with an AM/PM marker, a 12-hour clock.
+        /// </summary>
+        [Fact]
+        public void TheFormsCellsShowScientificNumbersAndTimesInTheirFormats()
+        {
+            var doc = new System.Xml.XmlDocument();
+            doc.LoadXml("<sts><st flds='1' nfl='0.00E+00' t='0'/><st flds='2' nfl='0.0E+00' t='0'/><st flds='3' nfl='h:mm AM/PM' t='0'/>"
+                + "<st flds='4' nfl='hh:mm am/pm' t='0'/><st flds='5' nfl='h:mm' t='0'/></sts>");
+            var format = new EsWeb.Utility.ESWebCore.ESFormat(doc.DocumentElement);
+            string Shown(string fld, string v)
+            {
+                string txt = "", style = "";
+                Assert.True(format.getValByStyle(fld, ref v, ref txt, ref style));
+                return txt;
+            }
+            Assert.Equal("5.00E+00", Shown("1", "5"));
+            Assert.Equal("1.0E+01", Shown("2", "9.99"));
+            Assert.Equal("12:30 PM", Shown("3", "2024-01-01 12:30:00"));
+            Assert.Equal("03:05 pm", Shown("4", "2024-01-01 15:05:00"));
+            Assert.Equal("15:05", Shown("5", "2024-01-01 15:05:00"));
+        }
     }
 }
