@@ -49,6 +49,34 @@ namespace GalteNia_Tests
             client.Close();
         }
 
+        /// <summary>A login whose Chinese user name comes split across two reads is recorded with that name.</summary>
+        [Fact]
+        public void LoginSplitInsideACharacterKeepsTheUserName()
+        {
+            TcpClient client = new TcpClient() { NoDelay = true };
+            GalteNiaService.WaitFor(() => { try { client.Connect("127.0.0.1", m_svc.ImPort); return true; } catch (SocketException) { return false; } }, "IM port");
+            cMsgInfoNew login = new cMsgInfoNew();
+            login.UserInfo.SessionId = "S6";
+            login.UserInfo.Uid = "6";
+            login.UserInfo.Db = GalteNiaService.AppDb;
+            login.UserInfo.UserName = "张三";
+            login.UserInfo.IsIm = true;
+            login.MsgInfo.ESop = CESEnum_IMesop.esopLogin;
+            string xml = login.ToXml();
+            byte[] b = Encoding.UTF8.GetBytes(xml);
+            int cut = Encoding.UTF8.GetByteCount(xml.Substring(0, xml.IndexOf("张三"))) + 1;
+            client.GetStream().Write(b, 0, cut);
+            System.Threading.Thread.Sleep(1000);
+            client.GetStream().Write(b, cut, b.Length - cut);
+
+            IDBAccessor local = new cDBAccessorCreator().CreateAccessor_Local("GalteNia", System.IO.Path.Combine(m_svc.Dir, "GalteNia.db"));
+            string port = ((System.Net.IPEndPoint)client.Client.LocalEndPoint).Port.ToString();
+            GalteNiaService.WaitFor(() => { using (IESRecordset rs = local.ExecQuery("select * from tbl_onlineuser where LOGIN_PORT = " + port)) return !rs.eof; }, "user online");
+            using (IESRecordset rs = local.ExecQuery("select * from tbl_onlineuser where LOGIN_PORT = " + port))
+                Assert.Equal("张三", rs.get_fieldsText("username", ""));
+            client.Close();
+        }
+
         /// <summary>The work item waiting in FW goes to the to-do system as its recipient's to-do, and FW moves it to FWBAK.</summary>
         [Fact]
         public void WaitingWorkItemIsForwardedToTheToDoSystem()
