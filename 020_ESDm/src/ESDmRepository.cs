@@ -846,6 +846,7 @@ public class ESDmRepository : BOSet
 			if (!m_oAuthorityRepo.IDMZ_EditManage(repositoryId, userIds))
 			{
 				SetErr(m_oAuthorityRepo.ErrInfo);
+				RollbackTrans(ref isAutoBeginTrans);
 				return false;
 			}
 			return CommitTrans(ref isAutoBeginTrans);

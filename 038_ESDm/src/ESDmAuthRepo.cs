@@ -149,6 +149,7 @@ internal class ESDmAuthRepo : BOSet
     {
         BOTable t;
         string[] arrUserId;
+        bool isTransOk = false;
         try
         {
             base.ClearErr();
@@ -160,13 +161,13 @@ internal class ESDmAuthRepo : BOSet
                 SetErr(ResourceExternal.LoadResString("R1000"), ESEnum.CESEnum_ErrType.kErrInternal);
                 return false;
             }
+            BeginTrans(ref isTransOk);
             t = SubTable("ES_DMMANAGE");
             t.SetFilter("REPOSITORY_ID", repositoryId);
-            // The delete and the insert run without BeginTrans, so if Add2DB fails the repository
-            // is left with no managers.
             if (!t.Delete(true, 0, -1))
             {
                 SetErr(t.ErrInfo);
+                RollbackTrans(ref isTransOk);
                 return false;
             }
 
@@ -175,21 +176,27 @@ internal class ESDmAuthRepo : BOSet
             for (int i = 0; i < arrUserId.Length; i++)
             {
                 // int.Parse throws on an id that is not numeric or is blank (e.g. "1,,2"); the
-                // catch then reports it after the delete has already happened.
+                // catch then reports it and rolls the delete back.
                 _SetBO_Manage(repositoryId, int.Parse(arrUserId[i]), i);
             }
 
             if (!t.Add2DB())
             {
                 SetErr(t.ErrInfo);
+                RollbackTrans(ref isTransOk);
                 return false;
             }
-            return true;
+            return CommitTrans(ref isTransOk);
         }
         catch (Exception e)
         {
             SetErr(e);
+            RollbackTrans(ref isTransOk);
             return false;
+        }
+        finally
+        {
+            EndTrans(isTransOk);
         }
     }
 

@@ -175,6 +175,7 @@ namespace ESDmAdm
 		/// <returns></returns>
 		internal bool Save2012DMManage(int repositoryId, string userIds)
 		{
+			bool tt = false;
 			try
 			{
 				this.ClearErr();
@@ -188,12 +189,15 @@ namespace ESDmAdm
 					return false;
 				}
 
+				this.BeginTrans(ref tt);
+
 				BOTable manageTable = this.SubTable("ES_DMMANAGE");
 				//将仓库的管理员清空
 				manageTable.SetFilter("REPOSITORY_ID", repositoryId);
 				if (!manageTable.Delete(true, 0, -1))
 				{
 					this.SetErr(manageTable.ErrInfo);
+					this.RollbackTrans(ref tt);
 					return false;
 				}
 
@@ -210,15 +214,21 @@ namespace ESDmAdm
 				if(!manageTable.Add2DB(-1, "", false, -1, false, true))
 				{
 					this.SetErr(manageTable.ErrInfo);
+					this.RollbackTrans(ref tt);
 					return false;
 				}
 				
-				return true;
+				return this.CommitTrans(ref tt);
 			}
 			catch (Exception ee)
 			{
 				this.SetErr(ee);
+				this.RollbackTrans(ref tt);
 				return false;
+			}
+			finally
+			{
+				this.EndTrans(tt);
 			}
 		}
 
