@@ -667,13 +667,21 @@ public class ESDmFolderRepo : BOSet
                     // removed in one statement, so the subtree goes with it; IsDescendantOf counts
                     // a node as its own descendant.
                     s = "delete from ES_DMFOLDER where PATH_ID.IsDescendantOf(hierarchyid::Parse(?)) = 1";
-                    base.dba.ExecSql(ref s, ps);
+                    if (!base.dba.ExecSql(ref s, ps))
+                    {
+                        base.SetErr(base.dba.errDescription, base.dba.errNumber);
+                        return false;
+                    }
                 }
                 else
                 {
                     //oracle的版本似乎不支持路径类型函数，bug3692随意先写个方法
                     ps.SetText(0, "PATH_ID", folder.PathId + "%", false, false, " like ");
-                    base.dba.DeleteTable("ES_DMFOLDER", ps);
+                    if (!base.dba.DeleteTable("ES_DMFOLDER", ps))
+                    {
+                        base.SetErr(base.dba.errDescription, base.dba.errNumber);
+                        return false;
+                    }
                 }
                 // Documents whose folder no longer exists are removed after the folder rows, so
                 // this must run after the folder delete above.
@@ -771,8 +779,8 @@ public class ESDmFolderRepo : BOSet
         string s = "";
         if (base.st.dbmsType == CLDBCommon.DBMSTypes.SqlServer)
         {
-            // SQL Server paths look like /1/5/, so the folder's own node is parsed from its id.
-            s = string.Format("select count(*) from ES_DMDOC where STATE=1 and FOLDER_ID in (select FOLDER_ID from ES_DMFOLDER where PATH_ID.IsDescendantOf(hierarchyid::Parse('/{0}/')) = 1)", folderId.ToString());
+            // SQL Server paths look like /1/5/, so the folder's own node is read from its row by id.
+            s = string.Format("select count(*) from ES_DMDOC where STATE=1 and FOLDER_ID in (select FOLDER_ID from ES_DMFOLDER where PATH_ID.IsDescendantOf((select f.PATH_ID from ES_DMFOLDER f where f.FOLDER_ID={0})) = 1)", folderId.ToString());
         }
         else
         {
