@@ -633,7 +633,7 @@ public class ESDmFolderRepo: BOSet
 
 			this.BeginTrans(ref bCallLocal);
 
-			this.MainTable.SetFldValue("FOLDER_ID", folderId, folderId);
+			this.MainTable.SetFldValue("FOLDER_ID", folderId, folderId, 0);
 			// Inheritance is stored as on only when the list is empty and inheritance was
 			// requested; any explicit entries turn it off.
 			this.MainTable.SetFldValue("INHERIT_SUPER", (auths.Count == 0 && auths.isInheritance) ? 1 : 0);
@@ -805,7 +805,11 @@ public class ESDmFolderRepo: BOSet
 			sqlParams.SetText(0, "PATH_ID", f.PathId + "%", false, false, " like ");
 
 			// 首先删除目录数据
-			this.dba.DeleteTable("ES_DMFOLDER", sqlParams, null, null);
+			if (!this.dba.DeleteTable("ES_DMFOLDER", sqlParams, null, null))
+			{
+				this.SetErr(this.dba.errDescription, this.dba.errNumber);
+				return false;
+			}
 		
 			// 删除Doc数据
 			{

@@ -313,7 +313,10 @@ Public Class DmFolder
             ' Descendant PATH_IDs begin with this folder's PATH_ID. For example ".5.9." matches
             ' ".5.9." and ".5.9.12.", so one prefix match removes the whole subtree.
             cond.SetText(0, "PATH_ID", m_sPathId & "%", , , " like ")
-            dba.DeleteTable("ES_DMFOLDER", cond)
+            If Not dba.DeleteTable("ES_DMFOLDER", cond) Then
+                m_err.CheckExecIsOk(dba)
+                Return False
+            End If
             '删除所有的子目录中的文件
             Dim sql As String
             ' Removes every ES_DMDOC row whose folder row no longer exists. After the previous

@@ -307,7 +307,10 @@ Public Class DmFolder
             ' The LIKE prefix match on PATH_ID removes this folder and every descendant. For
             ' example, ".3.7.%" matches ".3.7." and ".3.7.12.".
             params.SetText(0, "PATH_ID", _pathId & "%", False, False, " like ")
-            dba.DeleteTable("ES_DMFOLDER", params)
+            If (Not dba.DeleteTable("ES_DMFOLDER", params)) Then
+                m_err.CheckExecIsOk(dba)
+                Return False
+            End If
 
             ' This sweep deletes every ES_DMDOC row whose folder no longer exists, across the
             ' whole table and not only this subtree. SQL Server needs the "delete a from" alias
