@@ -537,8 +537,8 @@ public class ESDmRepository : BOSet
 				}
 				fileNum = rds.get_fieldsInt(0);
 				fileSize = Pubfunc.GetFileSizeSpec(rds.get_fieldsInt(1), rds.get_fieldsInt(2), rds.get_fieldsInt(3));
-				// The multiplication runs in int before it is widened to long.
-				totalSize = ((rds.get_fieldsInt(1)) * 1024 * 1024) + ((rds.get_fieldsInt(2)) * 1024) + rds.get_fieldsInt(3);
+				// The multiplication runs in long.
+				totalSize = ((long)(rds.get_fieldsInt(1)) * 1024 * 1024) + ((long)(rds.get_fieldsInt(2)) * 1024) + rds.get_fieldsInt(3);
 
 			}
 			return true;
@@ -565,7 +565,7 @@ public class ESDmRepository : BOSet
 					return true;
 				}
 
-				totalSize = (rds.get_fieldsInt(0) * 1024 * 1024) + (rds.get_fieldsInt(1) * 1024) + rds.get_fieldsInt(2);
+				totalSize = ((long)rds.get_fieldsInt(0) * 1024 * 1024) + ((long)rds.get_fieldsInt(1) * 1024) + rds.get_fieldsInt(2);
 
 			}
 			return true;

@@ -545,7 +545,7 @@ Public Class DmRepository
             m_sFileSize = Pubfunc.GetFileSizeSpec(rs.fieldsInt(1), rs.fieldsInt(2), rs.fieldsInt(3))
             ' Example: SIZE_G=1, SIZE_M=2, SIZE_B=3 gives 1*1048576 + 2*1024 + 3 = 1050627. BackUp
             ' and the copy methods compare this value against freeSpace / 1024.
-            totalSize = rs.fieldsInt(1) * 1024 * 1024 + rs.fieldsInt(2) * 1024 + rs.fieldsInt(3)
+            totalSize = CLng(rs.fieldsInt(1)) * 1024 * 1024 + CLng(rs.fieldsInt(2)) * 1024 + rs.fieldsInt(3)
             Return True
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
@@ -585,7 +585,7 @@ Public Class DmRepository
 
             ' The columns start at 0 here because this query has no count(*) column, unlike
             ' GetFilesInfo.
-            totalSize = rs.fieldsInt(0) * 1024 * 1024 + rs.fieldsInt(1) * 1024 + rs.fieldsInt(2)
+            totalSize = CLng(rs.fieldsInt(0)) * 1024 * 1024 + CLng(rs.fieldsInt(1)) * 1024 + rs.fieldsInt(2)
             Return True
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)

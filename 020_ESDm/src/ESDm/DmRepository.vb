@@ -573,7 +573,7 @@ Public Class DmRepository
             ' The three sums are weighted by 1024*1024, 1024 and 1. Sums of 1, 2 and 3 give
             ' 1,048,576 + 2,048 + 3 = 1,050,627. When the query returns no row, totalSize, fileNum
             ' and fileSize keep their earlier values (0 and "0 Bytes" after Init).
-            totalSize = rs.fieldsInt(1) * 1024 * 1024 + rs.fieldsInt(2) * 1024 + rs.fieldsInt(3)
+            totalSize = CLng(rs.fieldsInt(1)) * 1024 * 1024 + CLng(rs.fieldsInt(2)) * 1024 + rs.fieldsInt(3)
 
             Return True
         Catch e As COMException
@@ -607,7 +607,7 @@ Public Class DmRepository
 
             ' Same weighting as GetFilesInfo, so the two totals can be added in BackUp and the
             ' copy methods. totalSize is unchanged when no row comes back.
-            totalSize = rs.fieldsInt(0) * 1024 * 1024 + rs.fieldsInt(1) * 1024 + rs.fieldsInt(2)
+            totalSize = CLng(rs.fieldsInt(0)) * 1024 * 1024 + CLng(rs.fieldsInt(1)) * 1024 + rs.fieldsInt(2)
             Return True
         Catch e As COMException
             m_err.SetError(e)
