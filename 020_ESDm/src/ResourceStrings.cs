@@ -26,7 +26,12 @@ internal static class ResourceStrings
 			string text;
 			// The cache key is the culture name followed by the id, for example "en-US" + "R12"
 			// gives "en-USR12".
-			if (!ResourceStrings.ResDic.TryGetValue(Thread.CurrentThread.CurrentUICulture.Name + nId, out text))
+			bool found;
+			lock (ResourceStrings.ResDic)
+			{
+				found = ResourceStrings.ResDic.TryGetValue(Thread.CurrentThread.CurrentUICulture.Name + nId, out text);
+			}
+			if (!found)
 			{
 				text = ResourceStrings.ResourceManager.GetString(nId, Thread.CurrentThread.CurrentUICulture);
 				// Misses are not cached, so every call for a missing id asks the ResourceManager
@@ -45,7 +50,10 @@ internal static class ResourceStrings
 				}
 				else
 				{
-					ResourceStrings.ResDic.Add(Thread.CurrentThread.CurrentUICulture.Name + nId, text);
+					lock (ResourceStrings.ResDic)
+					{
+						ResourceStrings.ResDic[Thread.CurrentThread.CurrentUICulture.Name + nId] = text;
+					}
 					result = text;
 				}
 			}

@@ -33,7 +33,12 @@ static class ResourceExternal
             CultureInfo ci = Thread.CurrentThread.CurrentUICulture;
             // The cache key is the culture name plus the id, so the same id is cached separately
             // for each UI culture.
-            if (!msgDic.TryGetValue(ci.Name + msgId, out lpValue))
+            bool found;
+            lock (msgDic)
+            {
+                found = msgDic.TryGetValue(ci.Name + msgId, out lpValue);
+            }
+            if (!found)
             {
                 lpValue = rm.GetString(msgId, ci);
                 // Missing keys are never cached, so every later call for them queries the
@@ -50,10 +55,10 @@ static class ResourceExternal
                     }
                     return lpValue;
                 }
-                // Dictionary is not synchronized; concurrent first lookups of the same key from
-                // different threads can make Add throw, which the catch turns into the "Undefined
-                // Resource" text.
-                msgDic.Add(ci.Name + msgId, lpValue);
+                lock (msgDic)
+                {
+                    msgDic[ci.Name + msgId] = lpValue;
+                }
             }
             return lpValue;
         }
