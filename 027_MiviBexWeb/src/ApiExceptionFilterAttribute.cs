@@ -35,7 +35,7 @@ namespace MiviBex.Web
                 param = allKeys.Aggregate(param, (current, t) =>
                     current + t + "=" + ("QZToken".Equals(t, StringComparison.OrdinalIgnoreCase) ? "***" : ms_context.Request[t].Trim()) + "&");
 
-                LogHelper.Error("ApiExceptionFilter->param:" + param + ", request:" + context.Request.ToString());
+                LogHelper.Error("ApiExceptionFilter->param:" + param + ", request:" + context.Request.Method + " " + (context.Request.RequestUri != null ? context.Request.RequestUri.GetLeftPart(UriPartial.Path) : ""));
             }
             LogHelper.Error("ApiExceptionFilter->ApiExceptionFilterAttribute", context.Exception);
             // Status 200 is deliberate, so callers read the failure from the JSON status field,
