@@ -29,8 +29,9 @@ namespace MiviBex.Web
                     // and returned right away, so request logging is skipped.
                     if (response.TryGetContentValue(out error))
                     {
-                        LogHelper.Error("ApiMessageDelegate->request:" + request.ToString() + ",error:" + error.FirstOrDefault());
-                        response.Content = new StringContent(JsonConvert.SerializeObject(new RetInfo { status = 500, msg = request.ToString() + " error-" + error.FirstOrDefault() }));
+                        String requestInfo = request.Method + " " + request.RequestUri.GetLeftPart(UriPartial.Path);
+                        LogHelper.Error("ApiMessageDelegate->request:" + requestInfo + ",error:" + error.FirstOrDefault());
+                        response.Content = new StringContent(JsonConvert.SerializeObject(new RetInfo { status = 500, msg = requestInfo + " error-" + error.FirstOrDefault() }));
                         return response;
                     }
 
@@ -54,7 +55,7 @@ namespace MiviBex.Web
 
                                 // Reads the response body so it can be logged.
                                 String retJson = response.Content.ReadAsStringAsync().Result;
-                                LogHelper.Debug("RequestLog->url:" + context.Request.Url + ",param:" + param + ",retJson:" + retJson);
+                                LogHelper.Debug("RequestLog->url:" + context.Request.Url.GetLeftPart(UriPartial.Path) + ",param:" + param + ",retJson:" + retJson);
                             }
                         }
                         catch (System.Exception ex)
