@@ -62,14 +62,15 @@ namespace MiviBex.Web
 
             this.InitBaseParam(req); //init token param
 
-            // The match is a substring test on the lowercased path and query, so any URL
-            // containing login, account or about gets through. For example, /Report?x=about is let
-            // in.
+            // The match is a substring test on the lowercased path only, so any path
+            // containing login, account or about gets through, and so does Help/Msg, where this check
+            // sends the user. The query string is not considered.
             if (this.BaseInfo.UserModel == null
-              && !req.Url.PathAndQuery.ToLower().Contains("login")
-              && !req.Url.PathAndQuery.ToLower().Contains("account")
-              && !req.Url.PathAndQuery.ToLower().Contains("about")
-              && !req.Url.PathAndQuery.ToLower().Contains("/home/share"))
+              && !req.Url.AbsolutePath.ToLower().Contains("login")
+              && !req.Url.AbsolutePath.ToLower().Contains("account")
+              && !req.Url.AbsolutePath.ToLower().Contains("about")
+              && !req.Url.AbsolutePath.ToLower().Contains("/home/share")
+              && !req.Url.AbsolutePath.ToLower().Contains("/help/msg"))
             {
                 // Writes a script that redirects the top window, so pages inside frames leave as
                 // well, showing error err107 and then the login page.
