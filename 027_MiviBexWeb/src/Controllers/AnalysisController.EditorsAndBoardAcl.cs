@@ -124,13 +124,17 @@ namespace MiviBex.Web.Controllers
             {
                 int authId = ConvertHelper.ToInt32(Request["authId"]);  //是否编辑，编辑时获取编辑的权限信息
                 ES_AclModel proAcl = ES_AclBLL.Get(new ES_AclModel() { AuthId = authId });
-                // When no ACL entry matches authId, ViewBag.ZNode is never set and the tree view
-                // gets no nodes.
+                // When no ACL entry matches authId, the department tree is built with nothing
+                // pre-selected.
                 if (proAcl != null) //如果编辑的话，给部门赋值，设置选择的部门
                 {
                     // DeptIds is a comma-separated string, so when editing, its parsed ids are
                     // passed in to build the department tree.
                     ViewBag.ZNode = ES_DeptBLL.GetZNode(ConvertHelper.ToInt32Array(proAcl.DeptIds, ','));  //获取所有信息，包括Node
+                }
+                else
+                {
+                    ViewBag.ZNode = ES_DeptBLL.GetZNode(null);
                 }
             }
             return PartialView("_BoardTree");
