@@ -28,7 +28,7 @@ namespace MiviBex.Web.Controllers
                 // The geographic field is the first analysed field on axis 1. Without one, the
                 // view gets no series and no map name.
                 var geoFld = component.AnalyseFldList.FirstOrDefault(o => o.Axis == (int)AnalyseAxisType.Row);
-                if (geoFld != null)
+                if (geoFld != null && geoFld.BITableField != null)
                 {
                     var matchList = BLL.ES_BITableGeoMatchBLL.GetList(new Model.ES_BITableGeoMatchModel() { TableFldId = geoFld.BITableField.TableFldId });
                     // The default map id is used unless GetEChartMapSeries changes it through the

@@ -54,7 +54,7 @@ namespace MiviBex.Web.Controllers
                 ViewBag.GeoList = ES_BIGeoBLL.GetList(new ES_BIGeoModel(){ ParentGeoId = 100000 }).OrderBy(o => o.GeoName).ToList();
                 // The first field on axis 1 supplies the region values that are matched to geos.
                 var XAxis = com.AnalyseFldList.FirstOrDefault(o => o.Axis == (int)AnalyseAxisType.Row);
-                if (XAxis != null)
+                if (XAxis != null && XAxis.BITableField != null)
                 {
                     var matchList = ES_BITableGeoMatchBLL.GetList(new ES_BITableGeoMatchModel() { TableFldId = XAxis.BITableField.TableFldId });
                     // Starts at the country root. GetEChartMapSeries may change it by ref, and the
