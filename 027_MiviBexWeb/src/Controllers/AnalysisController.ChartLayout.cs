@@ -165,11 +165,12 @@ namespace MiviBex.Web.Controllers
             ViewBag.Board = ES_BIDashBoardBLL.Get(new ES_BIDashBoardModel { ObjId = component.ObjId });
             ViewBag.CTable = ES_BIComponentBLL.GetTable(component, BaseInfo.UserModel, ref msg);//组件
             ViewBag.ErrMsg = msg;
-            var dt = PelleLio.Get("BackData_" + component.TableId) as DataTable;
+            var backKey = "BackData_" + component.TableId + "_" + Session.SessionID;
+            var dt = PelleLio.Get(backKey) as DataTable;
             if (dt == null)
             {
                 dt = ES_BITableBLL.GetTable(ES_BITableBLL.Get(new ES_BITableModel { TableId = component.TableId }), BaseInfo.UserModel, ref msg);//表
-                PelleLio.Set("BackData_" + component.TableId, dt, DateTime.Now.AddMinutes(2));
+                PelleLio.Set(backKey, dt, DateTime.Now.AddMinutes(2));
             }
             ViewBag.BITable = dt;
             return PartialView("_CELayOut", ViewBag.Table);
