@@ -19,14 +19,18 @@ namespace MiviBex.Web.Controllers
             ES_BIComponentModel com = LoadComponentData();
             ViewBag.DataTable = (DataTable)ViewBag.CTable;
 
-            // Falls back to default styles when no component is loaded, but the ChartType checks
-            // below still read com, so a null component fails there.
+            // Falls back to default styles when no component is loaded, and the ChartType checks
+            // below are skipped for a null component.
             ES_BIComponentStyle style = com != null ? com.GetStylesJson() : new ES_BIComponentStyle();
             //获取当前页，页面分页控件加载时所必须的信息
             int pageId = ConvertHelper.ToInt32(Request["pageId"]);
             // Stays 0 when ChartPageSize is not positive, so the view gets no page count and the
             // table is shown unpaged.
             int pageCount = 0;
+            if (com == null)
+            {
+                return PartialView("_ToolZoom");
+            }
             //判断页面的组件类型是图表还是E图
             if (com.ChartType < 4)//判断是图表
             {
