@@ -245,7 +245,11 @@ namespace MiviBex.Web.Controllers.Api
                 {
                     var htmlTable = request["htmlTable" + c.CId].String2HtmlTable();
                     dt = htmlTable.HtmlTable2DataTable();
-                    dt.TableName = c.Title + "_pivotTable";
+                    dt.TableName = (string.IsNullOrWhiteSpace(c.Title) ? c.CId.ToString() : c.Title) + "_pivotTable";
+                    if (ds.Tables.Contains(dt.TableName))
+                    {
+                        dt.TableName = c.Title + "_" + c.CId + "_pivotTable";
+                    }
                 }
                 else
                 {
