@@ -132,7 +132,7 @@ namespace MiviBex.Web.Controllers.Api
                     {
                         if ((dsId == 0) && form.Files.Count == 0)
                         {
-                            return new RetInfo((int)ErrCode.successCode, L.R("R65122") + L.R("R65182")).ToResMsg();
+                            return new RetInfo((ErrCode)101, L.R("R65122") + L.R("R65182")).ToResMsg();
                         }
                         // 表示上传了文件
                         string[] files = form.Files.GetNames();
@@ -244,7 +244,7 @@ namespace MiviBex.Web.Controllers.Api
                 theme = ES_BIThemeBLL.Get(new ES_BIThemeModel
                 {
                     ThemeId = themeId
-                });
+                }) ?? new ES_BIThemeModel();
             }
             theme.BGPic = form["BGPicVal"].ToStr();
             if (theme != null)
@@ -278,7 +278,7 @@ namespace MiviBex.Web.Controllers.Api
             {
                 theme.Styles = new ES_ThemeStyle().ToJson();
             }
-            if (themeId > 0 && theme != null)
+            if (theme.ThemeId > 0)
             {
                 ES_BIThemeBLL.Update(theme);
             }
