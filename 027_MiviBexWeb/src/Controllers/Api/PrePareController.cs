@@ -435,6 +435,16 @@ namespace MiviBex.Web.Controllers.Api
             var tableInfo = ES_BITableBLL.Get(new ES_BITableModel { TableId = tableId });
             if (tableInfo != null)
             {
+                var currUser = ES_UserBLL.GetUserById(BaseInfo.UID);
+                if (currUser.UserId != tableInfo.CreateUserId && !ES_DtDesignAclBLL.AclOfDgn(tableId, BaseInfo.UserModel))
+                {
+                    var isAdmin = currUser.Roles.FirstOrDefault(o => o.RoleId == 2) != null;
+                    if (!isAdmin)
+                    {
+                        return ConvertHelper.ToResMsg(new RetInfo(ErrCode.err_cur_user_not_authoried, EnumExtensions.GetDescription(ErrCode.err_cur_user_not_authoried)));
+                    }
+                }
+
                 if (groupId > 0)
                 {
                     //更新分组
@@ -1467,7 +1477,7 @@ namespace MiviBex.Web.Controllers.Api
                 else
                 {
                     //新增
-                    var maxOrder = tableInfo.FieldList.Max(o => o.OrderNum) + 1;
+                    var maxOrder = tableInfo.FieldList.Select(o => o.OrderNum).DefaultIfEmpty(0).Max() + 1;
                     var fld = new ES_BITableFieldModel
                     {
                         TableId = tableId,
