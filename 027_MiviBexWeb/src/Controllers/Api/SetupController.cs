@@ -30,7 +30,7 @@ namespace MiviBex.Web.Controllers.Api
             var DBUser = form["DBUser"].ToStr();
             var DBUserPwd = form["DBUserPwd"].ToStr();
             var ESWEBUrl = form["ESWEBUrl"].ToStr().ToLower();   //  前台界面请求服务器的地址
-            ESWEBUrl = ESWEBUrl.StartsWith("http") ? ESWEBUrl : "http://" + ESWEBUrl;
+            ESWEBUrl = string.IsNullOrWhiteSpace(ESWEBUrl) || ESWEBUrl.StartsWith("http") ? ESWEBUrl : "http://" + ESWEBUrl;
             var Server = form["Server"].ToStr();            // 自身的服务地址
             var Port = form["Port"].ToStr();
             var PageSize = form["PageSize"].ToStr();
