@@ -30,7 +30,7 @@ namespace MiviBex.Web.Controllers
             ViewBag.DefaultCulture = ConfigHelper.GetValue("DefaultCulture");
             ViewBag.Cultures = ConfigHelper.GetValue("Cultures");
             // Only the text "true", in any letter case, turns cross-site posting on.
-            ViewBag.AllCrossSitePost = ConfigHelper.GetValue("AllCrossSitePost").ToLower() == "true";
+            ViewBag.AllCrossSitePost = (ConfigHelper.GetValue("AllCrossSitePost") ?? "").ToLower() == "true";
             ViewBag.DBProduct = ConfigHelper.GetValue("DBProduct");
             ViewBag.DBPort = ConfigHelper.GetValue("DBPort");
             // A missing DBPort shows as zero.
