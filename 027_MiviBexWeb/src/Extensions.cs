@@ -15,9 +15,10 @@ namespace MiviBex.Web
         /// </summary>
         public static string ApplicationPath(this HttpRequest request, params string[] parts)
         {
-            // Path.Combine joins the parts with the platform separator. For example, "/app" and
-            // ("a", "b") give "/appa\b" on Windows.
-            return request.ApplicationPath + Path.Combine(parts);
+            // The parts are joined with "/" after the application path. For example, "/app" and
+            // ("a", "b") give "/app/a/b".
+            string path = Path.Combine(parts).Replace('\\', '/');
+            return path.Length == 0 ? request.ApplicationPath : VirtualPathUtility.AppendTrailingSlash(request.ApplicationPath) + path.TrimStart('/');
         }
 
         public static HttpRequestMessage GetRequest(this HttpActionContext filterContext)
