@@ -24,6 +24,7 @@ namespace MiviBex.Web
             var context = System.Web.HttpContext.Current;
             //从session中获取事先已生成好的验证码
             var vcode = (string)context.Session["vcode"];
+            context.Session.Remove("vcode");
             var fo = context.Request.Form;
             // A missing value on either side fails. The comparison ignores case and surrounding
             // whitespace.
