@@ -22,6 +22,7 @@ namespace MiviBex.Web
             var context = System.Web.HttpContext.Current;
             //从session中获取事先已生成好的验证码
             var vcode = (string)context.Session["vcode"];
+            context.Session.Remove("vcode");
             var fo = context.Request.Form;
             // Same rule as the API check: both values must be present and equal, ignoring case and
             // whitespace.
