@@ -28,6 +28,7 @@ namespace CLDBCommon
         private int m_affectedRows;
         private List<IESRecordset> m_rsList;
         private bool m_batchFailed;
+        private string m_batchErr;
 
         internal IDBAccessor(string connStr, bool server, DBMSTypes dbmsType, string db)
         {
@@ -187,6 +188,7 @@ namespace CLDBCommon
             IDBAccessor o = On(db);
             if (o != null) return Took(o, o.ExecQuery(sql, ps));
             IESRecordset rs = Run(() => Query(sql, ps), new IESRecordset());
+            if (m_rsList != null && m_errNumber != 0 && !m_batchFailed) m_batchErr = m_errDescription;
             m_batchFailed |= m_rsList != null && m_errNumber != 0;
             return rs;
         }
@@ -205,6 +207,7 @@ namespace CLDBCommon
         {
             m_batchList = m_rsList ?? new List<IESRecordset>();
             m_rsList = null;
+            if (m_batchFailed) m_errDescription = m_batchErr;
             return !m_batchFailed;
         }
 

@@ -340,13 +340,13 @@ public abstract partial class BOSet : BaseDBOperator
     protected void AddAk(string tableName, string akFlds)
     {
         BOTable tb = null;
-        // The value set for an empty tableName is replaced straight after, since an empty name is
-        // never in the dictionary and the method returns.
+        // An empty tableName means the main table; an unknown sub table name adds nothing.
         if (string.IsNullOrEmpty(tableName))
             tb = m_MainTable;
-        if (!m_SubTables.ContainsKey(tableName))
+        else if (!m_SubTables.ContainsKey(tableName))
             return;
-        tb = SubTable(tableName);
+        else
+            tb = SubTable(tableName);
         tb.AddAk(akFlds, 0);
     }
 
@@ -879,8 +879,11 @@ public abstract partial class BOSet : BaseDBOperator
 
             if (runBatch)
             {
-                // This ExecQueryBatch result is not checked, unlike the one in GetOne.
-                m_oDba.ExecQueryBatch();
+                // This ExecQueryBatch result is checked, as in GetOne.
+                if (!m_oDba.ExecQueryBatch())
+                {
+                    throw new ESDBException(m_oDba.errDescription);
+                }
                 if (m_oDba.rsListLengh > 0)
                 {
                     for (int i = 0; i < m_oDba.rsListLengh; i++)

@@ -10,7 +10,7 @@ public class LocalDB : BaseDBOperator
     /// <summary>The template definitions the local repositories read (cTmpRepo.GetOne_Local, ESRtTableRepo.GetAll_Local, ESRtFieldRepo …).</summary>
     static readonly string[] TemplateTables = { "ES_Tmp", "ES_TmpProp", "ES_Rtts", "ES_v_Rtts", "ES_Rtfs", "ES_v_Rtfs", "ES_RtfLink", "ES_v_RtfLink",
         "ES_RTF_STD", "ES_v_RtfStd", "ES_v_RtfMatchOnSameFld", "ES_WorkFlow", "ES_WfTask", "ES_AttchFld", "ES_RuleQry",
-        "ES_RuleWebApiReader", "ES_DataTable" };
+        "ES_RuleWebApiReader", "ES_DataTable", "ES_v_Rtf_PropBind", "ES_v_RtfIdBind", "ES_SignFld" };
     /// <summary>The work tables of a case (the columns cESM and cRuleAgent write), emptied before the next case's data is written.</summary>
     static readonly string[] CaseTables = { "case_dd", "case_dd_rf", "case_dd_v", "case_pic", "case_link", "case_formcontrol", "case_format" };
     static readonly string[] CaseTableColumns = {
