@@ -629,11 +629,10 @@ public class BOTable:BaseDBOperator
         {
             at = m_nRecordNum - 1;
         }
-        // num is capped at RecordNum only, not at RecordNum - at; fields must cope with a range
-        // that runs past the end.
-        if (num > m_nRecordNum)
+        // num is capped at RecordNum - at, so the range never runs past the end.
+        if (num > m_nRecordNum - at)
         {
-            num = m_nRecordNum;
+            num = m_nRecordNum - at;
         }
         foreach (BOFld fld in m_oFlds.Values)
         {
@@ -878,9 +877,9 @@ public class BOTable:BaseDBOperator
         object ov = null;
         if (getOldV)
         {
-            // The old value is read only for an existing index. Note the bound includes RecordNum
-            // itself; out-of-range index gets v as its old value when fromDB, otherwise null.
-            if (index >= 0 && index <= RecordNum)
+            // The old value is read only for an existing index; out-of-range index gets v as its
+            // old value when fromDB, otherwise null.
+            if (index >= 0 && index < RecordNum)
             {
                 ov = _GetFldValue(fldName, index, true);
             }
@@ -1189,7 +1188,7 @@ public class BOTable:BaseDBOperator
         if (index == -1)
         {
             bool ok = true;
-            string plainFlds = flds == "" ? FldNames(excludeReadOnly: true, includeNoRead: true, excludeIdentity: true) : flds;
+            string plainFlds = flds == "" ? FldNames(excludeReadOnly: true, includeNoRead: true, excludeIdentity: true, showWithAsterisk: false) : flds;
             // 如果有blob字段，只能分条插入
             bool hasBlobFld = false;
             string[] arr = plainFlds.ToLower().Split(',');
@@ -1296,7 +1295,7 @@ public class BOTable:BaseDBOperator
 
             cESParams wheres = new cESParams();
             cESParams blobs = new cESParams();
-            string plainFlds = flds == "" ? FldNames(excludeReadOnly: true, includeNoRead: true, excludeIdentity: true) : flds;
+            string plainFlds = flds == "" ? FldNames(excludeReadOnly: true, includeNoRead: true, excludeIdentity: true, showWithAsterisk: false) : flds;
             bool blobChanged = false;
             if( !_SetParasFromFlds(plainFlds , ref wheres, ref blobs, ref blobChanged, index) )
             {
@@ -1387,7 +1386,7 @@ public class BOTable:BaseDBOperator
             }
 
             string plainFlds = flds == "" ? FldNames(
-                excludeReadOnly: true, includeNoRead: true) : flds;
+                excludeReadOnly: true, includeNoRead: true, showWithAsterisk: false) : flds;
             cESParams colChanges = new cESParams();
             cESParams blobs = new cESParams();
             bool blobChanged = false;
@@ -1457,7 +1456,7 @@ public class BOTable:BaseDBOperator
             }
 
             string plainFlds = flds == "" ? FldNames(
-                excludeReadOnly: true, includeNoRead: true) : flds;
+                excludeReadOnly: true, includeNoRead: true, showWithAsterisk: false) : flds;
             cESParams colChanges = new cESParams();
             cESParams blobs = new cESParams();
             bool blobChanged = false;
@@ -2692,9 +2691,9 @@ public class BOTable:BaseDBOperator
                         wherePart = strFld + " like ? ESCAPE '''' ";
                         s1 = fld.Filter.val1.ToString();
                         // Wildcards are added only when the value has a '%' at neither end, so
-                        // "abc" becomes "%abc%" while "abc%" is left alone. An empty value makes
-                        // s1[0] throw.
-                        if (s1[0] != '%' && s1[s1.Length - 1] != '%')
+                        // "abc" becomes "%abc%" while "abc%" is left alone. An empty value
+                        // becomes "%%".
+                        if (s1.Length == 0 || (s1[0] != '%' && s1[s1.Length - 1] != '%'))
                         {
                             s1 = "%" + s1 + "%";
                         }
@@ -2702,7 +2701,7 @@ public class BOTable:BaseDBOperator
                         for (int i = 0; i < fld.Filter.vals.Count; i++)
                         {
                             s1 = fld.Filter.vals[i].ToString();
-                            if (s1[0] != '%' && s1[s1.Length - 1] != '%')
+                            if (s1.Length == 0 || (s1[0] != '%' && s1[s1.Length - 1] != '%'))
                             {
                                 s1 = "%" + s1 + "%";
                             }
@@ -2711,7 +2710,7 @@ public class BOTable:BaseDBOperator
                         }
                         break;
                     case "not like":
-                        wherePart = strFld + "not like ? ESCAPE '''' ";
+                        wherePart = strFld + " not like ? ESCAPE '''' ";
                         s1 = fld.Filter.val1.ToString();
                         if (s1[0] != '%' && s1[s1.Length - 1] != '%')
                         {
@@ -2726,7 +2725,7 @@ public class BOTable:BaseDBOperator
                                 s1 = "%" + s1 + "%";
                             }
                             _SetColObject(ref wheres, strFldOrg, s1, fld.DataType, false, "not like");
-                            wherePart += " and " + strFld + "not like ? ESCAPE '''' ";
+                            wherePart += " and " + strFld + " not like ? ESCAPE '''' ";
                         }
                         break;
                     // relike reverses the test: the parameter is matched against the column value
@@ -2846,7 +2845,7 @@ public class BOTable:BaseDBOperator
                         // The default branch ORs every extra value with the same operator, so "="
                         // with three values gives (f=? or f=? or f=?).
                         wherePart = strFld + fld.Filter.op + "?";
-                        _SetColObject(ref wheres, strFldOrg, fld.Filter.val1, fld.DataType,false,fld.Filter.op);
+                        _SetColObject(ref wheres, strFldOrg, fld.Filter.val1, fld.DataType,false,fld.Filter.op, fld.Filter.plainText);
                         for (int i = 0; i < fld.Filter.vals.Count; i++)
                         {
                             wherePart += " or " + strFld + fld.Filter.op + "?";
