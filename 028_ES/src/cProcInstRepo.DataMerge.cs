@@ -203,9 +203,12 @@ using System.Web;
                         }
                     }
                     // If every field of a table is covered by the transfer rules, FldExpr stays
-                    // empty and the statement has an empty SET list.
-                    sql = string.Format(SqlTmpl, FldExpr, Rttb.RefName);
-                    m_oDba.ExecSql(ref sql, _parObj);
+                    // empty and no update is run for that table.
+                    if (!String.IsNullOrEmpty(FldExpr))
+                    {
+                        sql = string.Format(SqlTmpl, FldExpr, Rttb.RefName);
+                        m_oDba.ExecSql(ref sql, _parObj);
+                    }
                 }
             }
             // 替换_wi中系统栏位的RcId
@@ -661,6 +664,10 @@ using System.Web;
                     {
                         this.ThrowError(WiBo.ErrInfo);
                     }
+                    if (OnlyMainRtTable)
+                    {
+                        MainBo = mainBoCol[_id];
+                    }
                     if (OnlyMainRtTable && MainBo.Add2DB(-1, "", true, -1, false, true) == false)
                     {
                         this.ThrowError(MainBo.ErrInfo);
@@ -704,7 +711,7 @@ using System.Web;
                                     CreateJointResById = false;
                                 }
                             }
-                            if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), DestTasks[i], ",") == true)
+                            if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), fqwh.Operator, ",") == true)
                             {
                                 Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref gxo.Text5, ",", false);
                             }
@@ -910,7 +917,7 @@ using System.Web;
 		
 		/// <summary>
 		/// Copies the mapped fields into the local table row under their "F&lt;id&gt;" names, and
-		/// stamps kk with the random table name and rn. kk and rn are always written to row 0.
+		/// stamps kk with the random table name and rn. kk and rn are written to the current row.
 		/// </summary>
 		private void RealMergeFlds(CLDBCommon.IESRecordset rs, BOTable BoTable, cWfTask WfTask, ESRtTable RtTable,
 			string FQWDTableName)
@@ -933,8 +940,8 @@ using System.Web;
 			    IfNoValue = CurValue == null;
 			    BoTable.SetFldValue(FldName, CurValue, curRow, false, null, IfNoValue == true ? Enum_FldValueState.nodata : Enum_FldValueState.normal, true);
 			}
-			BoTable.SetFldValue("kk", FQWDTableName, 0, false, null, Enum_FldValueState.normal, true);
-			BoTable.SetFldValue("rn", curRow + 1, 0, false, null, Enum_FldValueState.normal, true);
+			BoTable.SetFldValue("kk", FQWDTableName, curRow, false, null, Enum_FldValueState.normal, true);
+			BoTable.SetFldValue("rn", curRow + 1, curRow, false, null, Enum_FldValueState.normal, true);
 		}
 
         /// <summary>
