@@ -521,9 +521,14 @@ namespace CLDBCOMMON
 
                 this.BeginTrans(ref blnAutoTrans);
                 // RESTORE VERIFYONLY reads the new backup file back to check that it is readable.
-                // The return value comes from the commit that follows.
+                // A failed check returns false; otherwise the return value comes from the commit that follows.
                 sSql = string.Format("restore verifyonly from disk = '{0}'", QuoteLiteral(bkFullName));
-                m_oDba.ExecSql(ref sSql);
+                bln = m_oDba.ExecSql(ref sSql);
+                if (!bln)
+                {
+                    this.SetErr(m_oDba.errDescription, CESEnum_ErrType.Customed);
+                    return false;
+                }
                 bln = this.CommitTrans(ref blnAutoTrans);
                 return bln;
 
@@ -791,13 +796,11 @@ namespace CLDBCOMMON
                 {
                     // With @locallogin NULL, the mapping applies to all local logins, and @useself
                     // 'False' makes them use remote credentials instead of their own.
-                    sSql = "sp_addlinkedsrvlogin @rmtsrvname = ?, @useself = 'False', @locallogin = NULL";
+                    sSql = "sp_addlinkedsrvlogin @rmtsrvname = ?, @useself = 'False', @locallogin = NULL, @rmtuser = ?, @rmtpassword = ?";
+                    oPs.Clear();
                     oPs.SetText(0, "name", name);
-                    if (dbmsType == DBMSTypes.dbAccess)
-                    {
-                        oPs.SetText(1, "uid", uid);
-                        oPs.SetText(2, "pwd", pwd);
-                    }
+                    oPs.SetText(1, "uid", uid);
+                    oPs.SetText(2, "pwd", pwd);
                     m_oDba.ExecSql(ref sSql, oPs);
                 }
                 // All statements above are committed together; their individual results are not
