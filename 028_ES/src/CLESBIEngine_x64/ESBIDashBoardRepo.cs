@@ -3240,7 +3240,7 @@ namespace CLESBIEngine_x64
 			{
 				return;
 			}
-			if (!t.Update2DB(-1, "ManualId", "ActionAFId"))
+			if (!t.Update2DB(-1, "ManualId", "ActionAFId,DesCId,DesChildCId"))
 			{
 				ThrowError(t.ErrInfo);
 			}
