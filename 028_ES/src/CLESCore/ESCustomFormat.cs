@@ -77,10 +77,11 @@ namespace CLESCore
                     // because the first pass has already blanked them.
                     var Formats = new string[]
                     {
+                        "上午/下午", "AM/PM", "am/pm", "A/P", "a/p", 
                         "mmmmm", "mmmm", "mmm", "mm", "m", 
                         "ss", "s", "dddd", "ddd", "dd", "d", 
                         "yyyy", "yy", "hh", "h", "ss", "s",".000",".00",".0",
-                        "aaaa", "aaa", "上午/下午", "AM/PM", "am/pm", "A/P", "a/p", 
+                        "aaaa", "aaa", 
                         "MM", "M"
                     };
                     string strDateFormat = strFormat;
@@ -171,10 +172,10 @@ namespace CLESCore
                     //12小时制时，大于12小时处理
                     if (slDateFormat.ContainsKey("上午/下午") || slDateFormat.ContainsKey("AM/PM") || slDateFormat.ContainsKey("am/pm") || slDateFormat.ContainsKey("A/P") || slDateFormat.ContainsKey("a/p"))
                     {
-                        // With an AM/PM marker present, 24-hour values drop by 12, so 15:00
-                        // becomes "03". Noon itself gives "00", not "12".
-                        if (slDateFormat.ContainsKey("hh") && int.Parse(slDateFormat["hh"]) >= 12) { slDateFormat["hh"] = (int.Parse(slDateFormat["hh"]) - 12).ToString("00"); }
-                        if (slDateFormat.ContainsKey("h") && int.Parse(slDateFormat["h"]) >= 12) { slDateFormat["h"] = (int.Parse(slDateFormat["h"]) - 12).ToString(); }
+                        // With an AM/PM marker present, hours map to 1–12, so 15:00 becomes "03"
+                        // and noon and midnight give "12".
+                        if (slDateFormat.ContainsKey("hh")) { int iHour = int.Parse(slDateFormat["hh"]) % 12; slDateFormat["hh"] = (iHour == 0 ? 12 : iHour).ToString("00"); }
+                        if (slDateFormat.ContainsKey("h")) { int iHourH = int.Parse(slDateFormat["h"]) % 12; slDateFormat["h"] = (iHourH == 0 ? 12 : iHourH).ToString(); }
                     }
                     //转换为中文数字
                     if (iDBNum == 1)
@@ -262,7 +263,7 @@ namespace CLESCore
                 case "d":
                 case "M":
                     //先转格式再转数字解决1位数前面不补0问题
-                    int iValue = int.Parse(dtDateValue.ToString(strDateFormat + strDateFormat));
+                    int iValue = int.Parse(dtDateValue.ToString(strDateFormat == "h" ? "HH" : strDateFormat + strDateFormat));
                     return iValue.ToString();
                 case "ddd":
                 case "dddd":
@@ -281,6 +282,10 @@ namespace CLESCore
                     // The milliseconds are shown as a fraction, so 250 ms with ".00" gives ".25"
                     // under the current culture.
                     return dMs.ToString(strDateFormat);
+                case "aaaa":
+                    return dtDateValue.ToString("dddd", new System.Globalization.CultureInfo("zh-CN"));
+                case "aaa":
+                    return new System.Globalization.CultureInfo("zh-CN").DateTimeFormat.GetShortestDayName(dtDateValue.DayOfWeek);
                 //中文日期
                 case "AM/PM":
                 case "A/P":
@@ -651,11 +656,11 @@ namespace CLESCore
             string Symbol = "";
             bool IsPZ = iNum < 0;
             iNum = Math.Abs(iNum);
-            var str = iNum.ToString("F" + (iIntZeroCont + iDecimalZeroCont + 1));
+            var str = iNum.ToString("F" + (iIntZeroCont + iDecimalZeroCont + 1 + ((iNum > 0 && iNum < 1) ? (int)Math.Floor(-Math.Log10(iNum)) : 0)));
             // Trimming zeros from both ends leaves the significant digits, and the position of the
             // first nonzero digit relative to "." gives the magnitude.
             var strE = str.Trim('0');
-            string strValue = Math.Round(double.Parse(Regex.Replace(strE.Replace(".", ""), @"(\d{" + (iIntZeroCont + iDecimalZeroCont) + "})(.*)", "$1.$2"))).ToString("F0");
+            string strValue = Math.Round(double.Parse("0" + Regex.Replace(strE.Replace(".", "").TrimStart('0'), @"(\d{" + (iIntZeroCont + iDecimalZeroCont) + "})(.*)", "$1.$2"))).ToString("F0").PadRight(iIntZeroCont + iDecimalZeroCont, '0');
             if (strValue.Length >= iIntZeroCont)
             {
                 strValue = strValue.Substring(0, iIntZeroCont) + "." + strValue.Substring(iIntZeroCont);
