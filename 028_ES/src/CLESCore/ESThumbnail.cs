@@ -33,9 +33,9 @@ namespace CLESCore
              *      纵向小于横向
              */
             //修正缩略图宽度较小﹙主要是针对向上传得图片高度较小）图片来自手机默认摄像头横向拍摄﹙width>height）
-            if (imgWidth > imgHeight)
+            if ((long)imgWidth * height > (long)imgHeight * width)
             {
-                // For landscape images the width fills the box and the height follows the ratio.
+                // For images wider than the box's ratio the width fills the box and the height follows the ratio.
                 // The multiplication happens before the division, which keeps the integer
                 // precision.
                 IEcyHeight = img.Height * width / img.Width;
@@ -43,7 +43,7 @@ namespace CLESCore
             //修正缩略图高度较小﹙主要是针对向上传得图片宽度较小）图片来自手机默认摄像头纵向拍摄，但不存在高度较小情况
             else
             {
-                // Square images take this path too, so their height fills the box.
+                // Images whose ratio matches the box take this path too, so their height fills the box.
                 IEcxWidth = img.Width * height / img.Height;
             }
             Image newImage = new System.Drawing.Bitmap(width, height);
