@@ -77,6 +77,7 @@ namespace CLESCore
                 cell.SetCellValue(dt.Columns[i].ColumnName);
             }
             //数据内容转换
+            ICellStyle cs = null;
             for (int i = 0; i < iRows; i++)
             {
                 row = sheet.CreateRow(i + 1);
@@ -92,12 +93,14 @@ namespace CLESCore
                                 cell.SetCellValue(dt.Rows[i][j].ToString());
                                 break;
                             case "System.DateTime":
-                                // A new style is created for every date cell. HSSF limits a
-                                // workbook to about 4000 styles, so large date tables can exceed
-                                // that limit.
-                                ICellStyle cs = _workBook.CreateCellStyle();
-                                IDataFormat format = _workBook.CreateDataFormat();
-                                cs.DataFormat = format.GetFormat("yyyy/mm/dd");
+                                // One date style is created per sheet and shared by all its date
+                                // cells, as HSSF limits a workbook to about 4000 styles.
+                                if (cs == null)
+                                {
+                                    cs = _workBook.CreateCellStyle();
+                                    IDataFormat format = _workBook.CreateDataFormat();
+                                    cs.DataFormat = format.GetFormat("yyyy/mm/dd");
+                                }
                                 cell.SetCellValue(Convert.ToDateTime(dt.Rows[i][j]));
                                 cell.CellStyle = cs;
                                 break;
