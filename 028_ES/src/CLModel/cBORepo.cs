@@ -1345,6 +1345,10 @@ namespace CLModel
             {
                 return null;
             }
+            if (MainTable.RecordNum == 0)
+            {
+                return null;
+            }
 
             cBO x = new cBO();
             _GetBO0(ref x, 0, withAcl);
