@@ -190,7 +190,7 @@ public class cWftDataTrans : BOList<CESType_wftDataTran>
                 nOne = doc.CreateElement("DataTran");
                 nDataTrans.AppendChild(nOne);
                 nOne.SetAttribute("ifIndex", all.IfIndex.ToString());
-                nOne.SetAttribute("rtfIdFromName", String.Format("{0}.{1}", all.DtNameFrom, all.RtfNameFrom));
+                nOne.SetAttribute("rtfIdFromName", String.IsNullOrEmpty(all.DtNameFrom) ? all.RtfNameFrom : String.Format("{0}.{1}", all.DtNameFrom, all.RtfNameFrom));
                 nOne.SetAttribute("ToDTName", all.DtName);
                 nOne.SetAttribute("rtfIdToName", all.RtfNameTo);
                 nOne.SetAttribute("rtfIdTo", all.RtfIdTo.ToString());
