@@ -327,13 +327,17 @@ namespace Calteza.Talterel
                 +" ,RefId from ES_v_DataRef "
                 +" left join ES_User u on ES_v_DataRef.CreUId = u.UserId "
                 +" where ((objType={0} and objId in ({1})) or (objType={2} and objId in ({3}))) order by RefType";
+            string tbIdList = ToIdList(tbId);
+            if (tbIdList == "") tbIdList = "null";
+            string tbFldList = ToIdList(tbFld);
+            if (tbFldList == "") tbFldList = "null";
             if (isDT)
             {
-                strSql = string.Format(strSql, 3, ToIdList(tbId), 1, ToIdList(tbFld));
+                strSql = string.Format(strSql, 3, tbIdList, 1, tbFldList);
             }
             else
             {
-                strSql = string.Format(strSql, 4, ToIdList(tbId), 2, ToIdList(tbFld));
+                strSql = string.Format(strSql, 4, tbIdList, 2, tbFldList);
             }
             cESParams eParams = new cESParams();
             // refType1 to refType16 read messages 24118 to 24133. From refType17 on, each number
