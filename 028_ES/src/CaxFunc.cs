@@ -181,8 +181,10 @@ public static class CaxFunc
 
         string reason = "";
         // reason is passed by value inside the array, so whatever the callee writes to it is not
-        // copied back into the local variable. Any change to localDbFileName is lost the same way.
-        var ret = (bool)miOfRefreshTable.Invoke(caxCaller, new object[] { tableNames, localDbFileName, reason });
+        // copied back into the local variable. localDbFileName is read back from the array after the call.
+        var args = new object[] { tableNames, localDbFileName, reason };
+        var ret = (bool)miOfRefreshTable.Invoke(caxCaller, args);
+        localDbFileName = (string)args[1];
         if (!ret) throw new ESCustomedException(35629, reason);
         return true;
     }
