@@ -364,7 +364,7 @@ public class ESWebApiClassRepo : BOSet
     /// <summary>
     /// className is a comma-separated path from the root, for example "A,B,C". Each level reuses an
     /// existing class or creates it under the previous one. New FullNames grow as "A", "A,B",
-    /// "A,B,C". Returns the Id of the last level, or 0 for an empty path.
+    /// "A,B,C". Returns the Id of the last level, or 0 for an empty path or a failed add.
     /// </summary>
     internal int BATH_Import_(string className)
     {
@@ -399,7 +399,10 @@ public class ESWebApiClassRepo : BOSet
                 }
                 // Each created level is added in its own transaction, before the next level is
                 // looked up.
-                Add_(ref current);
+                if (!Add_(ref current))
+                {
+                    return 0;
+                }
                 parent = current;
             }
         }
