@@ -321,6 +321,9 @@ namespace CoagentV3
                 f.SetFldValue("PicType", e.PicType, p, false);
                 f.SetFldValue("L", e.L, p, false);
                 f.SetFldValue("Expr", e.Expr, p, false);
+                f.SetFldValue("IsVirtual", (e.IsVirtual == true ? 1 : 0), p, false);
+                f.SetFldValue("DataEncrypt", (e.DataEncrypt == true ? 1 : 0), p, false);
+                f.SetFldValue("DataDecrypt", (e.DataDecrypt == true ? 1 : 0), p, false);
                 f.SetFldValue("DataFormat", e.DataFormat, p, false);
             }
 
