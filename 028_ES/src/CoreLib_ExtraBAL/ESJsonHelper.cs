@@ -313,8 +313,8 @@ namespace CoreLib_ExtraBAL
         {
             JToken jtt = jt.SelectToken(path, errorWhenNoMatch);
             // Container targets are left unchanged. Only leaves are replaced. If errorWhenNoMatch
-            // is false and nothing matches, jtt is null and HasValues throws.
-            if (jtt.HasValues)
+            // is false and nothing matches, nothing is changed.
+            if (jtt == null || jtt.HasValues)
             {
                 return;
             }
@@ -330,7 +330,7 @@ namespace CoreLib_ExtraBAL
         public static void SetV_1_long(JToken jt, string path, long v, bool errorWhenNoMatch = true)
         {
             JToken jtt = jt.SelectToken(path, errorWhenNoMatch);
-            if (jtt.HasValues)
+            if (jtt == null || jtt.HasValues)
             {
                 return;
             }
@@ -346,7 +346,7 @@ namespace CoreLib_ExtraBAL
         public static void SetV_1_decimal(JToken jt, string path, decimal v, bool errorWhenNoMatch = true)
         {
             JToken jtt = jt.SelectToken(path, errorWhenNoMatch);
-            if (jtt.HasValues)
+            if (jtt == null || jtt.HasValues)
             {
                 return;
             }
@@ -362,11 +362,11 @@ namespace CoreLib_ExtraBAL
         public static void SetV_1_string(JToken jt, string path, string v, bool errorWhenNoMatch = true)
         {
             JToken jtt = jt.SelectToken(path, errorWhenNoMatch);
-            if (jtt.HasValues)
+            if (jtt == null || jtt.HasValues)
             {
                 return;
             }
-            jtt.Replace(v.ToString());
+            jtt.Replace((v ?? "").ToString());
         }
 
         /// <summary>
@@ -378,7 +378,7 @@ namespace CoreLib_ExtraBAL
         public static void SetV_1_bool(JToken jt, string path, object v, bool errorWhenNoMatch = true)
         {
             JToken jtt = jt.SelectToken(path, errorWhenNoMatch);
-            if (jtt.HasValues)
+            if (jtt == null || jtt.HasValues)
             {
                 return;
             }
@@ -491,9 +491,9 @@ namespace CoreLib_ExtraBAL
             {
                 totalObject = new JArray();
             }
-            JToken jt = null;
             foreach (string s in paths)
             {
+                JToken jt = null;
                 JToken jtv = null;
                 string[] sarr = s.Split('.');
                 // The path is built from the leaf back to the root, so each segment wraps the
@@ -514,7 +514,7 @@ namespace CoreLib_ExtraBAL
                             if (tmp.StartsWith("[0]["))
                             {
                                 //前面可以是[0][0] [0][*]     
-                                if (jt == null)
+                                if (!(jt is JArray))
                                 {
                                     jt = new JArray();
                                 }
@@ -524,7 +524,7 @@ namespace CoreLib_ExtraBAL
                             else
                             {
                                 //前面可以是:[0]  [0][0]  
-                                jt = new JArray();
+                                jt = jtv == null ? new JArray() : new JArray(jtv);
                             }
 
                         }
