@@ -253,18 +253,19 @@ public class cWorkItem : BOItem, IComparable {
             // GT and EQ for this key are computed but never read; only LT[1] and EQ[1] drive the
             // result.
             GT[1] = (!this.IsFinished && other.IsFinished) || (this.ComDate > other.ComDate);
-            // The tie on this key compares ComDate alone, even when only one of the two items is
-            // finished.
-            EQ[1] = (this.ComDate == other.ComDate);
+            // A tie on this key needs both items unfinished, or both finished with the same ComDate.
+            EQ[1] = (this.IsFinished == other.IsFinished) && (!this.IsFinished || this.ComDate == other.ComDate);
             LT[2] = (this.TypeOrder < other.TypeOrder);
             GT[2] = (this.TypeOrder > other.TypeOrder);
             EQ[2] = (this.TypeOrder == other.TypeOrder);
-            // Uses <= rather than <, so equal creation dates also count as less and break the
-            // final tie as -1.
-            LT[3] = (this.CreDate <= other.CreDate);
+            // Earlier creation date sorts first; equal creation dates fall through to EQ[3].
+            LT[3] = (this.CreDate < other.CreDate);
             EQ[3] = (this.CreDate == other.CreDate);
-            // The result is only ever -1 or 1, never 0, so an item compared with itself sorts as
-            // smaller; the key order is OrderTime, then completion, then TypeOrder, then CreDate.
+            // The result is 0 when all keys tie; the key order is OrderTime, then completion, then
+            // TypeOrder, then CreDate.
+            if (EQ[0] && EQ[1] && EQ[2] && EQ[3]) {
+                return 0;
+            }
             return ((LT[0] || (EQ[0] && LT[1]) || (EQ[0] && EQ[1] && LT[2]) || (EQ[0] && EQ[1] && EQ[2] && LT[3])) ? -1 : 1);
         } catch (Exception e) {
             throw new Exception(e.Message);
