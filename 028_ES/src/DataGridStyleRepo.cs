@@ -220,14 +220,16 @@ public class  DataGridStyleRepo:BOSet
                 // The name is fixed in both branches, so any user edit is stored as the
                 // user-defined style whatever name the caller set.
                 style.Name = "defineSelf";
-                NewStyleSave(style);
+                if (!NewStyleSave(style))
+                    ThrowError(ErrInfo);
             }
             else
             {
                 style.Id = MainTable.GetFldValue<int>("SId", 0);
                 style.OriginalId = style.Id;
                 style.Name = "defineSelf";//编辑一定为用户自定义
-                UpdateStyleSave(style);
+                if (!UpdateStyleSave(style))
+                    ThrowError(ErrInfo);
             }
 
             ESSysLogRepo logBo = new ESSysLogRepo();
