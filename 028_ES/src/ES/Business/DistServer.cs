@@ -91,7 +91,7 @@ namespace ES.Business
         {
             // Only IP, share account and root path are compared. Name, port and password take no
             // part.
-            return d.DistServerIp != DistServerIp || d.WinLogin != WinLogin || d.RootPath != RootPath;
+            return d.DistServerIp == DistServerIp && d.WinLogin == WinLogin && d.RootPath == RootPath;
         }
     }
 
