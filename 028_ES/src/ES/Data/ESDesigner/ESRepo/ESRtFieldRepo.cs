@@ -2538,6 +2538,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     for (int i = 0; i < tk.Length; i++)
                     {
                         Pubfunc.SplitStr(tk[i], "->", ref Fls, ref Rts);
+                        strCustomFunc = "";
 
                         //先将"xfnFldName(参数)"形式变为xfnFldName和参数
                         iPos = Fls.IndexOf(':');
@@ -3024,9 +3025,9 @@ namespace ES.Data.ESDesigner.ESRepo
                 targetFld.OpCondSpecLinkRt = loadedFld.OpCondSpecLinkRt;
                 foreach (ESRtFldStd fs in loadedFld.FldStdList)
                 {
-                    if (targetFld.FldStdList.ContainsKey(fs.StdName))
+                    if (targetFld.FldStdList.ContainsKey(fs.StdName + "_" + (int)fs.StdType))
                     {
-                        targetStd = targetFld.FldStdList.Item(fs.StdName);
+                        targetStd = targetFld.FldStdList.Item(fs.StdName + "_" + (int)fs.StdType);
                         targetStd.StdFilter = fs.StdFilter;
                         targetStd.StdFilterSpec = fs.StdFilterSpec;
                         targetStd.ListGrpSpec = fs.ListGrpSpec;
@@ -3902,11 +3903,11 @@ namespace ES.Data.ESDesigner.ESRepo
                     }
                 }
               
+                m_oDba.InsertTable(SqlHelper.AddSquareBrackets(oTmpTable.TableName, dba.DBMSType), insParams);
                 rs.MoveNext();
             }
-            // The temp table is filled once after all rows are read. A single UPDATE ... FROM then
+            // The temp table is filled with one insert per row read. A single UPDATE ... FROM then
             // copies the values back into the target table.
-            m_oDba.InsertTable(SqlHelper.AddSquareBrackets(oTmpTable.TableName, dba.DBMSType), insParams);
             strRefresh = string.Format(strUpdate, SqlHelper.AddSquareBrackets(tableName, dba.DBMSType), Columns, SqlHelper.AddSquareBrackets(oTmpTable.TableName, dba.DBMSType));
             if (!this.m_oDba.ExecSql(ref strRefresh))
             {
