@@ -684,6 +684,7 @@ namespace ES
                     ThrowError("Initialization pending");
 
                 BOTable sub = SubTable("ES_Rtfs");
+                sub.ClearFilter();
                 sub.SetFilter("RtId", RtId);
                 sub.SetFilter("SheetId", SheetId);
                 if (printFld)
