@@ -100,7 +100,7 @@ namespace ES.Kernel
             }
             string key = "";
             // Only an entry added with a key is found here; an entry without one is removed from
-            // the list alone, and the stored positions are not shifted.
+            // the list alone, and the stored positions above it move down by one.
             foreach(KeyValuePair<string, int> pair in m_dict)
             {
                 if(pair.Value == i)
@@ -117,6 +117,15 @@ namespace ES.Kernel
             else
             {
                 base.RemoveAt(i);
+                string[] aryKey = new string[m_dict.Count];
+                m_dict.Keys.CopyTo(aryKey, 0);
+                foreach (string sKey in aryKey)
+                {
+                    if (m_dict[sKey] > i)
+                    {
+                        m_dict[sKey]--;
+                    }
+                }
             }
         }
 
