@@ -258,6 +258,10 @@ using System.Collections.Generic;
                     else
                     {
                         rs.MoveNext();
+                        if (rs.eof)
+                        {
+                            break;
+                        }
                     }
                     idValue = rs.get_fieldsText(1, "");
                     hasLock = idValue != "";
@@ -847,7 +851,7 @@ using System.Collections.Generic;
             {
                 ThrowError(repo.ErrInfo);
             }
-            return null;
+            return rules;
         }
         #endregion
     }
