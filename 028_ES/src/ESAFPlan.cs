@@ -137,10 +137,10 @@ public class ESAFPlanRepo : ESAutoTaskRepo
         }
 
         plan.Name = MainTable.GetFldValue<string>("TaskName", rIndex);
-        plan.UserIds =tab.GetFldValue<string>("UserIds", rIndex);
-        plan.FillType = tab.GetFldValue<int>("FillType", rIndex);
+        plan.UserIds =tab.GetFldValue<string>("UserIds", index);
+        plan.FillType = tab.GetFldValue<int>("FillType", index);
 
-        plan.Enable = MainTable.GetFldValue<int>("Enable", index) == 0 ? false : true;
+        plan.Enable = MainTable.GetFldValue<int>("Enable", rIndex) == 0 ? false : true;
 
         
         ESSchedule sche = plan.Schedule;
@@ -464,12 +464,13 @@ public class ESAFPlanRepo : ESAutoTaskRepo
     /// <summary>The plans that user userId keeps for application appId, as the web's SetESAFPlan saves them (0: any).</summary>
     public ESAFPlans GetListPlan(int appId, int userId, int type)
     {
+        ClearValuesAndFilter();
         BOTable tab = SubTable("ES_AFPlan");
         if (appId != 0)
             tab.SetFilter("AppId", appId);
         if (userId != 0)
             tab.SetFilter("UserId", userId);
-        return GetListPlan(0, type);
+        return ListPlan(0, type);
     }
 
     /// <summary>
@@ -479,6 +480,12 @@ public class ESAFPlanRepo : ESAutoTaskRepo
     /// <param name="type"></param>
     /// <returns></returns>
     public ESAFPlans GetListPlan(int userId = 0, int type = -1)
+    {
+        ClearValuesAndFilter();
+        return ListPlan(userId, type);
+    }
+
+    private ESAFPlans ListPlan(int userId, int type)
     {
         try
         {
