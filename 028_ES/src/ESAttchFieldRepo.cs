@@ -699,16 +699,19 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             // This sets the main row's link type only; link rows are rebuilt below.
             MainTable.SetFldValue("LinkType", (int)x.LinkType);
             MainTable.SetFldValue("LinkOpSpec", x.OpCondSpecLinkRt);
-            MainTable.Update2DB(-1, "", "LinkType,LinkOpSpec");
+            if (!MainTable.Update2DB(-1, "", "LinkType,LinkOpSpec"))
+                ThrowError(MainTable.ErrInfo);
 
             BOTable subTab = SubTable("ES_RtfLink");
             subTab.ClearFilter();
             subTab.SetFilter("RtfId", x.Id);
-            subTab.Delete(true);
+            if (!subTab.Delete(true))
+                ThrowError(subTab.ErrInfo);
 
             subTab.ClearFilter();
             _updLinkToDB(x);
-            subTab.Add2DB();
+            if (!subTab.Add2DB())
+                ThrowError(subTab.ErrInfo);
 
             return CommitTrans(ref fromOut);
         }

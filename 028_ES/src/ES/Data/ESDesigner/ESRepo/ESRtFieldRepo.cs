@@ -1768,7 +1768,10 @@ namespace ES.Data.ESDesigner.ESRepo
 
                 SetLinkValues(x);//保存链接
 
-                this.MainTable.Update2DB(-1, "", "LinkType,LinkOpSpec");
+                if (!this.MainTable.Update2DB(-1, "", "LinkType,LinkOpSpec"))
+                {
+                    this.ThrowError(this.MainTable.ErrInfo);
+                }
 
                 if (!this.UpdateSubTable(Enum_BOTableNames.ES_RtfLink.ToString(), true))
                 {
