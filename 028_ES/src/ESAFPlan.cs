@@ -141,6 +141,7 @@ public class ESAFPlanRepo : ESAutoTaskRepo
         plan.FillType = tab.GetFldValue<int>("FillType", index);
 
         plan.Enable = MainTable.GetFldValue<int>("Enable", rIndex) == 0 ? false : true;
+        plan.CreTime = MainTable.GetFldValue<DateTime>("CTime", rIndex);
 
         
         ESSchedule sche = plan.Schedule;
@@ -180,8 +181,11 @@ public class ESAFPlanRepo : ESAutoTaskRepo
         MainTable.SetFldValue("TaskType", CESEnum_AutoTaskType.AutoFill, index, false, null, Enum_FldValueState.normal);
         
 
-        // CTime is set to the current time on every save, including updates.
-        MainTable.SetFldValueCurrentTime("CTime", index);
+        // A stored creation time is kept on update. Only plans without one get the current time.
+        if (plan.CreTime == DateTime.MinValue)
+            MainTable.SetFldValueCurrentTime("CTime", index);
+        else
+            MainTable.SetFldValue("CTime", plan.CreTime, index, false, null, Enum_FldValueState.normal);
 
         // Auto-fill plans are always written with SchType 1 and TaskType AutoFill.
         MainTable.SetFldValue("SchType",1, index, false, null, Enum_FldValueState.normal);

@@ -120,6 +120,7 @@ public class ESBKPlanRepo : BOSet
             if (oa.GetFldValue<int>("TaskId", i) == plan.TaskId)
             {
                 plan.TaskName = oa.GetFldValue<string>("TaskName", i);
+                plan.CreTime = oa.GetFldValue<DateTime>("CTime", i);
                 plan.Schedule = new ESSchedule();
                 plan.Schedule.Cycle = (CESEnum_TimeUnit)oa.GetFldValue<int>("Cycle", i);
                 plan.Schedule.CycleNum = oa.GetFldValue<int>("CycleNum", i);
@@ -275,9 +276,13 @@ public class ESBKPlanRepo : BOSet
         try
         {
             ClearValuesAndFilter();
-            MainTable.SetFilter("TaskName", taskName, "=");
-            if (!MainTable.GetOne()) ThrowError(MainTable.ErrInfo);
-            return ReadPlan();
+            // The name is a column of the auto task table: the plan is looked up there, then
+            // loaded by its TaskId.
+            BOTable taskTable = SubTable("ES_AutoTask");
+            taskTable.SetFilter("TaskName", taskName, "=");
+            taskTable.SetFilter("TaskType", 2, "=");
+            if (!taskTable.GetOne("taskId")) ThrowError(taskTable.ErrInfo);
+            return GetOne(taskTable.GetFldValue<int>("TaskId", 0));
         }
         catch (System.Exception ex)
         {
