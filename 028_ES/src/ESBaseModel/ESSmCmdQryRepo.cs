@@ -627,7 +627,7 @@ namespace ESBaseModel
                     smSend.SetFldValue("MobilePhone", mobilePhone, recordIdx);
                     smSend.SetFldValue("SmText", lstRtnMsg[recordIdx], recordIdx);
                     // The CmdId is stored as text, in a 20-character string column.
-                    smSend.SetFldValue("RelaId", m_smCmd.Id.ToString(), recordIdx);
+                    smSend.SetFldValue("RelaId", m_smCmd == null ? "" : m_smCmd.Id.ToString(), recordIdx);
                     smSend.SetFldValue("UserId", userId, recordIdx);
                     smSend.SetFldValue("UserName", userName, recordIdx);
                     smSend.SetFldValue("Pri", 2, recordIdx);
@@ -638,6 +638,7 @@ namespace ESBaseModel
                 if (!bOk)
                 {
                     SetErr(smSend.ErrInfo);
+                    return false;
                 }
 
                 bOk = CommitTrans(ref bSelfTrans);
