@@ -226,7 +226,8 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
         DBHelper.SetCol(ref prms, "id", fatherId, CLDBCommon.ESDataTypes.Int);
         DBHelper.SetCol(ref prms, "splitChar", ",", CLDBCommon.ESDataTypes.NVarChar, false);
         DBHelper.SetCol(ref prms, "classType", (int)cType, CLDBCommon.ESDataTypes.Int);
-        m_oDba.ExecSql(ref sql, prms);
+        if (!m_oDba.ExecSql(ref sql, prms))
+            throw new System.Exception("ESCaxWriterClassRepo.AdjustClassPath: ES_p_AdjustCaxWriterClassPath failed");
     }
 
     /// <summary>
