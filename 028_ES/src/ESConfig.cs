@@ -35,7 +35,7 @@ using System.Linq;
 			// (empty, r2) give "A>1,'r1','r2'" inside the parentheses.
 			if (!string.IsNullOrEmpty(defaultRtId))
 			{
-				conds += $",'{defaultRtId}'";
+				Pubfunc.f_appItemToList($"'{defaultRtId}'", ref conds, ",", true);
 			}
 			conds = GetErrMsg(6450) + "(" + conds + ")";
 			return conds;
