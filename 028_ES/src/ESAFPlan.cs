@@ -342,7 +342,8 @@ public class ESAFPlanRepo : ESAutoTaskRepo
             // If the next time computed from the last run is already past, it is recomputed from
             // now, so missed runs are not scheduled in the past.
             if (dt < DateTime.Now) dt = plan.Schedule.GetNextTime(DateTime.Now);
-            NewSche(taskId, dt);
+            if (!NewSche(taskId, dt))
+                return false;
             return CommitTrans(ref tranAct);
         }
         catch (Exception ex)
@@ -388,7 +389,8 @@ public class ESAFPlanRepo : ESAutoTaskRepo
                     ThrowError(ErrInfo);
             }
 
-            RefreshSche(plan);
+            if (!RefreshSche(plan))
+                return false;
             return CommitTrans(ref tranAct);
         }
         catch (Exception ex)

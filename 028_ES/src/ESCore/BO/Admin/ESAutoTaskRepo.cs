@@ -893,7 +893,10 @@ namespace ESCore.BO.Admin
 
                 //2生成一个时间计划表
 
-                this.NewSche(task.Id,nextTime);
+                if (!this.NewSche(task.Id,nextTime))
+                {
+                    return false;
+                }
 
                 return this.CommitTrans(ref bBegin);
             }
