@@ -69,7 +69,7 @@ namespace ESCore.DataSource
             this.AddFldInSub("ES_DataTable", "UpdUName", ESDataTypes.String, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 50, false, CESEnum_SysId.none, false, "", true, "");
             this.AddFldInSub("ES_DataTable", "UpdTime", ESDataTypes.DateTime, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", true, "");
             AddFk("ES_DataTable", "DsId", "DsId",  Enum_DelAction.cascade, Enum_DelAction.none);
-            MainTable.AddAk("DtName");//要求ES_DataTable中DtName在单个ES_DataSource数据源下唯一，在这个制约的情况下允许不同数据源下存在dbo.xxx.同名表，
+            this.SubTable("ES_DataTable").AddAk("DtName");//要求ES_DataTable中DtName在单个ES_DataSource数据源下唯一，在这个制约的情况下允许不同数据源下存在dbo.xxx.同名表，
             //但是不推荐用户配置多个数据源下存在dbo.xxx.的同名表或者在一个数据源下配置dbo.xxx.表跟当前具体连接表同名。
 
             AddSubTable("ES_v_DataSource");
@@ -110,13 +110,13 @@ namespace ESCore.DataSource
             this.MainTable.SetFldValue("Pwd", ds.Pwd, row, false, null, Enum_FldValueState.normal);
             this.MainTable.SetFldValue("Db", ds.Db, row, false, null, Enum_FldValueState.normal);
             this.MainTable.SetFldValue("SubType", ds.SubType, row, false, null, Enum_FldValueState.normal);
-            if (ds.CreTime != DateTime.MinValue)
+            if (ds.CreTime == DateTime.MinValue)
             {
                 this.MainTable.SetFldValueCurrentTime("CreTime", row);
             }
             else
             {
-                this.MainTable.SetFldValue("CreTime", ds.CreTime, 0, false, null, Enum_FldValueState.normal);
+                this.MainTable.SetFldValue("CreTime", ds.CreTime, row, false, null, Enum_FldValueState.normal);
             }
             this.MainTable.SetFldValue("LnkServerName", ds.SqlHomeInst ? "" : ds.Name, row, false, null, Enum_FldValueState.normal);
             this.MainTable.SetFldValue("SupportTrans", (int)ds.TransType, row, false, null, Enum_FldValueState.normal);
@@ -224,6 +224,10 @@ namespace ESCore.DataSource
             {
                 SetErr("Error in ESDataSourceRepo.Delete:" + ex.Message, CESEnum_ErrType.Customed, "");
                 return false;
+            }
+            finally
+            {
+                this.EndTrans(hi);
             }
         }
         public bool Delete(int dsId)
