@@ -492,7 +492,7 @@ namespace ESCore
                     #endregion
                 }
 
-                return true;
+                return bSuc;
             }
             catch (Exception ex)
             {
