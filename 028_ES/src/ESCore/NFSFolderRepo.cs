@@ -238,7 +238,7 @@ namespace ESCore
                 }
                 if (!string.IsNullOrEmpty(filter.ExceptNames))
                 {
-                    this.MainTable.SetFilter("FolderName", filter.ExceptNames, "in", null, false);
+                    this.MainTable.SetFilter("FolderName", filter.ExceptNames, "not in", null, false);
                 }
                 if (!this.MainTable.GetList(false, "", "", false, 0, false))
                 {
@@ -263,6 +263,7 @@ namespace ESCore
         {
             try
             {
+                this.ClearValuesAndFilter();
                 if (id != 0)
                 {
                     this.MainTable.SetFilter("FolderId", id, "=", null, false);
@@ -347,6 +348,10 @@ namespace ESCore
             {
                 base.SetErr("Error in NFSFolderRepo.Save:" + e.Message, CESEnum_ErrType.Customed, "");
                 return false;
+            }
+            finally
+            {
+                this.EndTrans(blnT);
             }
         }
         public bool CanDelete(int id)
@@ -678,6 +683,7 @@ namespace ESCore
                 this.ClearValuesAndFilter();
                 bool ret;
                 BOTable oTable = this.SubTable("ES_v_NfsUserAuth");
+                oTable.SetFilter("UserId", userId, "=", null, false);
                 if (readable)
                 {
                     oTable.SetFilter("Readable", 1, "=", null, false);
@@ -801,12 +807,12 @@ namespace ESCore
                     if (String.IsNullOrEmpty(hostDir))
                     {
                         hostDir = folder;
-                        path = oTable.GetFldValue<string>("Path", i, false);
+                        path = oTable.GetFldValue<string>("Path", 0, false);
                     }
-                    if (oTable.GetFldValue<int>("FolderId", i, false) > 0)
+                    if (oTable.GetFldValue<int>("FolderId", 0, false) > 0)
                     {
-                        serverId = oTable.GetFldValue<int>("ServerId", i, false);
-                        folderPath = oTable.GetFldValue<string>("Path", i, false);
+                        serverId = oTable.GetFldValue<int>("ServerId", 0, false);
+                        folderPath = oTable.GetFldValue<string>("Path", 0, false);
                         break;
                     }
                     if (!bCheck2 && (aclType == CESEnum_AclType.UpLoadFile))
