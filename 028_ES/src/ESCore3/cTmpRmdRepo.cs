@@ -425,21 +425,22 @@ namespace ESCore3
                 }
                 else
                 {
-                    // A type of 1 offsets by RmdTimeNum days; any other non-zero type offsets by
-                    // the negated type value itself. For example, type 1 with num 3 gives today
-                    // plus 3 days, and type 2 gives today minus 2 days.
-                    var day =qry.RmdTimeType==1?qry.RmdTimeNum:(qry.RmdTimeType*-1);
-                    qry.Cond = qry.Cond + func + "(" + fldName + ",'YYYY-MM-DD')= '" + DateTime.Now.AddDays(day).ToString("yyyy-MM-dd") + "'";
+                    // A type of 1 offsets by RmdTimeNum units; any other non-zero type offsets by
+                    // the negated RmdTimeNum. For example, type 1 with num 3 gives now plus 3
+                    // units, and type 2 with num 3 gives now minus 3 units.
+                    var day =qry.RmdTimeType==1?qry.RmdTimeNum:(qry.RmdTimeNum*-1);
+                    var at = qry.RmdTimeUnit == 3 ? DateTime.Now.AddHours(day) : (qry.RmdTimeUnit == 2 ? DateTime.Now.AddMinutes(day) : DateTime.Now.AddDays(day));
+                    qry.Cond = qry.Cond + func + "(" + fldName + ",'YYYY-MM-DD')= '" + at.ToString("yyyy-MM-dd") + "'";
                     if (qry.RmdTimeUnit == 3)
                     {
-                        // The hour check reuses the day offset as an hour count. With day 3 at
+                        // The hour check uses the same offset time as the date. With day 3 at
                         // 10:40 the field's hour must equal 13. Unit 2 does the same with minutes.
-                        // Any other unit compares the date alone.
-                        qry.Cond = qry.Cond + and + hour + "(" + fldName + ")= " + DateTime.Now.AddHours(day).Hour;
+                        // Any other unit offsets in days and compares the date alone.
+                        qry.Cond = qry.Cond + and + hour + "(" + fldName + ")= " + at.Hour;
                     }
                     else if (qry.RmdTimeUnit == 2)
                     {
-                        qry.Cond = qry.Cond + and + min + "(" + fldName + ")= " + DateTime.Now.AddMinutes(day).Minute;
+                        qry.Cond = qry.Cond + and + min + "(" + fldName + ")= " + at.Minute;
                     }
                 }
 
