@@ -329,14 +329,14 @@ namespace ESCore3
 
         /// <summary>
         /// Keeps only entries that parse as integers and rewrites them in canonical form before
-        /// they are formatted into SQL text. Example: " 5, x,07" becomes "5,7". Null or empty input
-        /// is returned unchanged.
+        /// they are formatted into SQL text. Example: " 5, x,07" becomes "5,7". When no valid id
+        /// remains, "null" is returned so the IN list stays valid and matches nothing.
         /// </summary>
         private static string _ToIdList(string ids)
         {
             if (string.IsNullOrEmpty(ids))
             {
-                return ids;
+                return "null";
             }
 
             List<string> idList = new List<string>();
@@ -348,7 +348,7 @@ namespace ESCore3
                     idList.Add(value.ToString());
                 }
             }
-            return string.Join(",", idList);
+            return idList.Count > 0 ? string.Join(",", idList) : "null";
         }
 
         internal IESRecordset getRefInfo_(IDBAccessor dba,string objIds,bool bTab)
