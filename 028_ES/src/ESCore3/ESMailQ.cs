@@ -271,6 +271,7 @@ namespace ESCore3
             else {
                 bo = SubTable("ES_MailQ_Bak");
             }
+            bo.ClearValuesAndFilter();
             bo.SetFilter("State", (int)state);
             if (appId != 0)
             {
@@ -393,6 +394,7 @@ namespace ESCore3
             // Joins the caller's transaction, so the queued row commits or rolls back together
             // with the caller's work. The caller owns the commit.
             BOTable mailView = this.MainTable;
+            mailView.ClearValuesAndFilter();
             mailView.JoinTrans(dba);
             // A new id is drawn from the system id counter and written back to mail.Id, so the
             // caller can refer to the queued mail.
@@ -1070,7 +1072,7 @@ namespace ESCore3
                     else
                     {
                         // Without a file name, the copy is named from RcId with ".xls".
-                        retStr = attTb.GetFldValue<string>("RcId", 0) + ".xls";
+                        retStr = attTb.GetFldValue<string>("RcId", i) + ".xls";
                     }
                     //复制文件到工作目录下
                     retStr = DBHelper.GetKKWkDir(this.m_oConnState, "")
