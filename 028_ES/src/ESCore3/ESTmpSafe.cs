@@ -288,7 +288,7 @@ namespace ESCore3
                         string desPwd = "";
                         for (int i = 0; i < parseProc.RecordNum; i++)
                         {
-                            desPwd = this._tmpSafe.DecryptProtectPwd(parseProc.GetFldText("RtPwd", i));
+                            desPwd = new ESTmpSafe().DecryptProtectPwd(parseProc.GetFldText("RtPwd", i));
                             if (desPwd == "DraGon")
                             {
                                 parseProc.SetFldValue("RtPwd", "", i);
