@@ -192,9 +192,10 @@ using System.Security.Cryptography;
                 // 如果给定了定位器，那么就给rc和rcp做定位器绑定
                 if (dt_lo != null && dt_lo.Rows.Count > 0)
                 {
-                    cESParams x1 = new cESParams();
+                    cESParams x1 = null;
                     for (int i1 = 0; i1 < dt_lo.Rows.Count; i1++)
                     {
+                        x1 = new cESParams();
                         for (int j = 0; j < dt_lo.Columns.Count; j++)
                         {
                             fe = dt_lo.Columns[j].ColumnName;
@@ -226,13 +227,12 @@ using System.Security.Cryptography;
                                 fv = realServerRId;
                             }
 
-                            // The column index is passed so that all rows of the location table
-                            // accumulate in one parameter set, which is then inserted by the
-                            // single call below.
+                            // The column index is passed so that each row of the location table
+                            // fills its own parameter set, which is inserted once the row is done.
                             DBHelper.SetColObject(ref x1, fe, fv, ESDataTypes.ESChar, false, null, false, j);
                         }
+                        dba.InsertTable("ES_Location", x1);
                     }
-                    dba.InsertTable("ES_Location", x1);
                 }
 
                 bool ok = CommitTrans(ref transPending);
