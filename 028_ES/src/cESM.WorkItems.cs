@@ -267,6 +267,7 @@ using CLDBCommon;
                         {
                             yt._GetTaskUsers(yj, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
                         }
+                        bUsedInOtherTask = false;
                         foreach (CESType_wftAuthScope oScope in oTask.Auth.Scopes)
                         {
                             if (oScope.ScopeType == CESEnum_wfScopeType.Actor || oScope.ScopeType == CESEnum_wfScopeType.byField)
