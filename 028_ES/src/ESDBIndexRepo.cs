@@ -263,7 +263,16 @@ public class ESDBIndexRepo : BOSet
             {
                 MainTable.ClearFilter();
                 MainTable.SetFilter("IdxId", x.Id, "=");
-                return Delete(true, true, true);
+                if (!Delete(true, commit, true))
+                {
+                    return false;
+                }
+                if (x.ExistsInDB)
+                {
+                    DBHelper.DropIndex(m_oDba, x.DtName, x.Name_0, x.IsIndex_0);
+                    DBHelper.DropIndex(m_oDba, x.DtName + "_wi", x.Name_0, x.IsIndex_0);
+                }
+                return true;
             }
             // This is evaluated before an id is assigned, so a newly numbered index is still
             // inserted and not updated.
@@ -328,14 +337,26 @@ public class ESDBIndexRepo : BOSet
         {
             return;
         }
-        foreach (ESDBIndex idx in idxs)
+        ESDBIndexs allIdxs = GetAll(idxs.Item(0).DtId);
+        if (allIdxs == null)
         {
-            idx.RemoveFld(fldId);
+            ThrowError(ErrInfo);
+        }
+        foreach (ESDBIndex idx in allIdxs)
+        {
+            if (!idx.IdxFlds.ContainsId(fldId))
+            {
+                continue;
+            }
+            idx.RemoveFldId(fldId);
             if (idx.IsUnique)
             {
                 idx.IsUnique = false;
             }
-            if (!CreateIdx(idx))
+            idx.IsChange = true;
+            DropIdx(idx);
+            ESDBIndex x = idx;
+            if (!Save(ref x, false))
             {
                 ThrowError(ErrInfo);
             }
