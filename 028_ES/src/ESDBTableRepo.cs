@@ -379,7 +379,10 @@ public class ESDBTableRepo : cPurDtRepo
                     return false;
                 }
 
-                bOk = UpdateFlds(ref x, false, false);
+                if (withFlds)
+                {
+                    bOk = UpdateFlds(ref x, false, false);
+                }
             }
 
             if (!bOk)
@@ -1190,11 +1193,15 @@ public class ESDBTableRepo : cPurDtRepo
                 {
                     // The creation time is cut to whole seconds on the SQL Server side (style 120)
                     // before the compare. DaMeng, MySql and PgSql each need their own
-                    // to_char/to_date form to do the same.
+                    // formatting functions to do the same.
                     sFld = string.Format("CONVERT(datetime, CONVERT(varchar, {0}, 120))", SqlHelper.SysFldName(CESEnum_SysFld.sysCreTime));
-                    if (dba.DBMSType == DBMSTypes.DaMeng || dba.DBMSType == DBMSTypes.MySql)
+                    if (dba.DBMSType == DBMSTypes.DaMeng)
                     {
                         sFld = string.Format("to_date(to_char({0}, 'yyyy-mm-dd hh24:mi:ss'))", SqlHelper.SysFldName(CESEnum_SysFld.sysCreTime));
+                    }
+                    else if (dba.DBMSType == DBMSTypes.MySql)
+                    {
+                        sFld = string.Format("STR_TO_DATE(DATE_FORMAT({0}, '%Y-%m-%d %H:%i:%s'), '%Y-%m-%d %H:%i:%s')", SqlHelper.SysFldName(CESEnum_SysFld.sysCreTime));
                     }
                     else if (dba.DBMSType == DBMSTypes.PgSql)
                     {
