@@ -107,6 +107,7 @@ public class ESDBFieldWord : BOItem
         Id_0 = Id;
         Name_0 = Name;
         InnerType_0 = InnerType;
+        IsPk_0 = IsPk;
         ExistsInDB = true;
     }
 
@@ -331,7 +332,10 @@ public class ESDBFieldWordRepo : BOSet
                 }
             }
 
-            UpdateStd(x);
+            if (!UpdateStd(x))
+            {
+                return false;
+            }
 
             if (!CommitTrans(ref beginedTrans))
             {
