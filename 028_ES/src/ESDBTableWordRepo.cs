@@ -597,9 +597,9 @@ public class ESDBTableWordRepo : BOSet
                 bSuc = Add(false);
 
                 //新增字段
-                if (withFlds)
+                if (bSuc && withFlds)
                 {
-                    UpdateFlds(ref x, true, false);
+                    bSuc = UpdateFlds(ref x, true, false);
                 }
             }
             else
@@ -884,18 +884,6 @@ public class ESDBTableWordRepo : BOSet
             }
         }
         {
-            if (!string.IsNullOrEmpty(gtds))
-            {
-                filter.Ids = gtds;
-                ESStdTreeRepo rpsg = new ESStdTreeRepo();
-                ((BOSet)rpsg).Connect(m_oDba);
-                dts_ = rpsg.GetAll(filter,true);
-                if (dts_ == null)
-                {
-                    ThrowError(rpsg.ErrInfo);
-                }
-            }
-
             ESStdLists ldds = new ESStdLists();
             if (!string.IsNullOrEmpty(lsds))
             {
@@ -920,6 +908,18 @@ public class ESDBTableWordRepo : BOSet
                             }
                         }
                     }
+                }
+            }
+
+            if (!string.IsNullOrEmpty(gtds))
+            {
+                filter.Ids = gtds;
+                ESStdTreeRepo rpsg = new ESStdTreeRepo();
+                ((BOSet)rpsg).Connect(m_oDba);
+                dts_ = rpsg.GetAll(filter,true);
+                if (dts_ == null)
+                {
+                    ThrowError(rpsg.ErrInfo);
                 }
             }
 
@@ -1106,7 +1106,7 @@ public class ESDBTableWordRepo : BOSet
                         {
                             Pubfunc.SplitStr(df[i], "->", ref s1, ref s2);
                             //取得数据库字段
-                            d2 = oDt.Fields.Item(s2).Id;
+                            d2 = oDt.Fields.Item(s2) != null ? oDt.Fields.Item(s2).Id : 0;
                             d1 = 0;
                             for (inn = 0; inn < eIn.CountListFld; inn++)
                             {
