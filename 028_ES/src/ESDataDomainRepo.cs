@@ -459,15 +459,15 @@ public class ESDataDomainRepo : BOSet
 			sub.ClearValues();
 			
 			// Limits the column changes to fields that are not built in, are not views, have State
-			// 1, have DsId 0 and whose InnerType differs from the new one.
-			sub.SetFilter("DataType", b.Name_0);
+			// 1, have DsId 0 and whose updated InnerType differs from the old one.
+			sub.SetFilter("DataType", b.Name);
 			sub.SetFilter("BuiltIn", 0);
 			sub.SetFilter("IsView", 0);
 			sub.SetFilter("State", 1);
 
 			sub.SetFilter("DsId", 0);
 
-			sub.SetFilter("InnerType", b.InnerType, "<>");
+			sub.SetFilter("InnerType", b.InnerType_0, "<>");
 
 			bb = sub.GetList(false, "TabRealName,FldRealName,IsPk");
 			if (bb == false)
@@ -549,6 +549,7 @@ public class ESDataDomainRepo : BOSet
 	public ESDataDomains GetAll(string names = "")
 	{
 		ESDataDomains arr = new ESDataDomains();
+		ClearValuesAndFilter();
 		if( !string.IsNullOrEmpty(names))
 			MainTable.SetFilterIn("DomainName", names);
 
