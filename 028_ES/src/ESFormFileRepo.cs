@@ -259,6 +259,7 @@ public class ESFormFileRepo :BOSet
             if (!fileName.ToLower().EndsWith(picFileType.ToLower()))
             {
                 fileName = fileName + picFileType;
+                picDisplay = picDisplay + picFileType;
             }
             if (rs.get_fieldsInt("SaveInto") == 0)
             {
