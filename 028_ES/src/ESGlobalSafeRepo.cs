@@ -284,6 +284,9 @@ public class ESGlobalSafeRepo : BOSet
                         // and SetAclRule calls below act on that database's record.
                         this.Connect(this.st, a.Db);
                         CESType_AclRule currRule = GetAclRule();
+                        if (currRule == null) {
+                            continue;
+                        }
                         // Keeps only existing entries with LinkId 0 and then appends the mapped
                         // ids. For example, local users "5,7" plus mapped "12" gives "5,7,12".
                         // Trim removes the stray comma when either side is empty.
