@@ -560,7 +560,7 @@ public class ESHomeRepo : BOSet
                 dpTbl.Update2DB(-1, "DeptNo", "DeptName,FullName");
             }
             // 配置UiOption
-            BOTable optionTbl = dpTbl;
+            BOTable optionTbl = new BOTable();
             // UserOption表 
             optionTbl.SetTableName("ES_UserOption", "", "", "", "");
             // 首页UI全局设置
@@ -789,9 +789,16 @@ public class ESHomeRepo : BOSet
         
         // Save also renames that database's '_root' department when CompanyName is set, and writes
         // its log entry there. No options are copied to users, because both copy flags are false.
-        Save(eh, false, false, false);
-        Connect(st, "ESSystem", "");
-        return true;
+        bool bSaved = false;
+        try
+        {
+            bSaved = Save(eh, false, false, false);
+        }
+        finally
+        {
+            Connect(st, "ESSystem", "");
+        }
+        return bSaved;
     }
     #endregion
 
