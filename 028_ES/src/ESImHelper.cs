@@ -61,7 +61,7 @@ public class cIMA : ESBaseObj
     }
     public static void SendMsgNotify(CESTypeConnState st, CESEnum_IMesop msgType)
     {
-        if (st.proxy.type != ProxyType.proxyNone && !_isProxy)
+        if (st.proxy != null && st.proxy.type != ProxyType.proxyNone && !_isProxy)
         {
             lock (_proxy)
             {
@@ -77,7 +77,7 @@ public class cIMA : ESBaseObj
     }
     public static void SendMsgNotify(CESTypeConnState st, cMsgInfoNew m)
     {
-        if (st.proxy.type != ProxyType.proxyNone && !_isProxy)
+        if (st.proxy != null && st.proxy.type != ProxyType.proxyNone && !_isProxy)
         {
             lock (_proxy)
             {
@@ -112,7 +112,7 @@ public class cIMA : ESBaseObj
     }
     static void SendMsgToImServer(object paramObj)
     {
-        string[] paraStrs = paramObj.ToString().Split('|');
+        string[] paraStrs = paramObj.ToString().Split(new char[] { '|' }, 3);
         SendMsgToServer(paraStrs[0], int.Parse(paraStrs[1]), paraStrs[2]);
     }
     static string GetIpFromDomain(string domain)
