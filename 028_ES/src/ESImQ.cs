@@ -269,6 +269,7 @@ public class ESImQ : BOSet
     /// </summary>
     public IESRecordset GetAll(CESType_ImFilter filter, ref int rowCount, int appId = 0, int pageSize = 0, int pageNo = 0, string sortName = "", int sortType = 0, int userId = 0)
     {
+        ClearFilter();
         BOTable b;
         if ((int)filter.State == 0)
         {
@@ -473,7 +474,7 @@ public class ESImQ : BOSet
 
     /// <summary>
     /// Filters and deletes like GetAll but ignores SourceType and user. Here the end bound is end +
-    /// 1 day inclusive, and an end date equal to the start date gives an open-ended "&gt;=" filter.
+    /// 1 day inclusive, and an end date before the start date gives an open-ended "&gt;=" filter.
     /// </summary>
     public bool ClearIm(CESType_ImFilter filter, int appId = 0)
     {
@@ -508,7 +509,7 @@ public class ESImQ : BOSet
             {
                 if (filter.StartDate > dtHelper)
                 {
-                    if (filter.EndDate > filter.StartDate)
+                    if (filter.EndDate >= filter.StartDate)
                         t.SetFilter("SendTime", filter.StartDate, "between", filter.EndDate.AddDays(1));
                     else
                         t.SetFilter("SendTime", filter.StartDate, ">=");
@@ -649,6 +650,7 @@ public class ESImQ : BOSet
         im.ImBody = t.GetFldValue<string>("ImBody", index);
         im.UserId = t.GetFldValue<int>("UserId", index);
         im.UserName = t.GetFldValue<string>("UserName", index);
+        im.UserLogin = t.GetFldValue<string>("UserLogin", index);
         im.SourceType = (CESEnum_ImQSourceType)t.GetFldValue<int>("SourceType", index);
         im.SourceId = t.GetFldValue<string>("SourceId", index);
         im.SendTime = t.GetFldValue<DateTime>("SendTime", index);
@@ -700,8 +702,8 @@ public class ESImQ : BOSet
             foreach (var itm in lst)
             {
                 // ImId is not passed, so each re-queued message is inserted without its old id.
-                // SendTime is set to now. State and UserLogin come from the values _GetBO_SendBak
-                // left unread.
+                // SendTime is set to now. State comes from the value _GetBO_SendBak
+                // leaves unread.
                 var p = new cESParams();
                 p.SetDate(0, "CreTime", itm.CreTime);
                 p.SetInt(1, "UserId", itm.UserId);
@@ -717,7 +719,11 @@ public class ESImQ : BOSet
                 p.SetText(11, "ErrDesc", itm.ErrDesc);
                 p.SetInt(12, "Target", (int)itm.Target);
                 p.SetText(13, "FromDisp", itm.FromDisp);
-                m_oDba.InsertTable("ES_ImQ", p);
+                rc = m_oDba.InsertTable("ES_ImQ", p);
+                if (!rc)
+                {
+                    break;
+                }
             }
 
             if (!rc)
