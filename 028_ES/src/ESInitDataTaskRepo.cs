@@ -316,8 +316,9 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
             i++;
         }
         main.SetAttribute("pk", newMPK);
-        // From here on oldMT holds the mapped name. Join pk entries below are therefore matched
-        // against the new main-table name, while fk entries use the detail table's old name.
+        string origMT = oldMT;
+        // From here on oldMT holds the mapped name. Join pk entries below are matched against
+        // origMT, the main table's old name, just as fk entries use the detail table's old name.
         if (tables != null)
         {
             if (oldMT == tables[0])
@@ -339,7 +340,7 @@ public class ESInitDataTaskRepo : ESAutoTaskRepo
                         string newCol = tmp2[1];
                         // pk is tested first, so an entry that matches pk is not also tried
                         // against fk. Later matching entries overwrite earlier ones.
-                        if (tmp2[0] == oldMT + "." + Pubfunc.getNodeAttr(j, "pk", ""))
+                        if (tmp2[0] == origMT + "." + Pubfunc.getNodeAttr(j, "pk", ""))
                             j.SetAttribute("pk", newCol);
                         else if (tmp2[0] == oldT + "." + Pubfunc.getNodeAttr(j, "fk", ""))
                             j.SetAttribute("fk", newCol);
