@@ -135,6 +135,7 @@ public class ESLogBKPlanRepo : BOSet
             if (t.GetFldValue<int>("TaskId", i) == value.TaskId)
             {
                 value.TaskName = t.GetFldValue<string>("TaskName", i);
+                value.CreTime = t.GetFldValue<DateTime>("CTime", i);
                 value.Schedule = new ESSchedule();
                 value.Schedule.Cycle = (CESEnum_TimeUnit)t.GetFldValue<int>("Cycle", i);
                 value.Schedule.CycleNum = t.GetFldValue<int>("CycleNum", i);
@@ -289,15 +290,17 @@ public class ESLogBKPlanRepo : BOSet
         {
             this.ClearValuesAndFilter();
 
-            MainTable.SetFilter("TaskName", taskName);
-            // This filters on TaskName, a column of the auto task table, but reads through the
-            // main table.
-            bool bRet = MainTable.GetOne();
+            BOTable tableAutoTask = this.SubTable("ES_AutoTask");
+            tableAutoTask.SetFilter("TaskName", taskName);
+            tableAutoTask.SetFilter("TaskType", (int)CESEnum_AutoTaskType.BackupLog);
+            // The name is looked up in the auto task table; the plan is then loaded by its TaskId.
+            bool bRet = tableAutoTask.GetOne("TaskId");
             if (!bRet)
             {
-                this.ThrowError(MainTable.ErrInfo);
+                this.ThrowError(tableAutoTask.ErrInfo);
             }
-            return this._GetItemByIdx(0);
+            int taskId = tableAutoTask.GetFldValue<int>("TaskId", 0);
+            return this.GetOne(taskId);
         }
         catch (Exception e)
         {
