@@ -97,7 +97,7 @@ public class ESMbCore20 : BOSet
         int recordCount = 0;
 
         string sFilter = filter;
-        if (!String.IsNullOrEmpty(sFilter)) { sFilter = "%" + sFilter + "%"; }
+        if (!String.IsNullOrEmpty(sFilter) && !sFilter.StartsWith("=")) { sFilter = "%" + sFilter + "%"; }
         
         //取得满足用户条件的记录
         IESRecordset rs = GetRepcasesBase(oFormList, st, rtId, rttabs, page, kMbPageSize, sFilter, showTodoWi, ref recordCount, ref rsSysFldNum, 0, filterList);
@@ -646,7 +646,7 @@ public class ESMbCore20 : BOSet
                 {
                     filter = filter.Replace(" ", "").Replace("\"", "");
                 }
-                if (filter.Contains(" "))
+                if (filter.Contains(" ") && !filter.StartsWith("="))
                 {
                     foreach (string f in filter.Trim('%')
                         .Split(' '))
@@ -758,7 +758,9 @@ public class ESMbCore20 : BOSet
         cESParams _param = new cESParams();
         string sWhere = "", sWhere1 = "", pMark = "", realFilter = "";
         int i = 0;
-        realFilter = filter.Substring(1, filter.Length - 2);
+        // An exact filter ("=x") is compared whole, a fuzzy one ("%x%") with like.
+        bool isLike = !filter.StartsWith("=");
+        realFilter = isLike ? filter.Substring(1, filter.Length - 2) : filter.Substring(1);
         bool bIsDate = Pubfunc.IsDate(realFilter);
         bool bIsNumeric = Pubfunc.IsNumeric(realFilter);
         foreach (ESRtField rttfield in rttab.Fields)
@@ -785,8 +787,8 @@ public class ESMbCore20 : BOSet
                 }
                 else
                 {
-                    sWhere += string.Format("{0} like {1} ESCAPE '''' ", sWhere1, pMark);
-                    DBHelper.SetCol(ref _param, pMark, filter, ESDataTypes.ESdtString, false, (string)null, false, -1);
+                    sWhere += string.Format(isLike ? "{0} like {1} ESCAPE '''' " : "{0} = {1}", sWhere1, pMark);
+                    DBHelper.SetCol(ref _param, pMark, isLike ? filter : realFilter, ESDataTypes.ESdtString, false, (string)null, false, -1);
                 }
             }
         }
@@ -804,6 +806,7 @@ public class ESMbCore20 : BOSet
         int i = 0;
         foreach (FilterModel fi in filterList)
         {
+            if (string.IsNullOrWhiteSpace(fi.fid) || fi.fid.Split('.').Length < 2) { continue; }
             realFilter = fi.v;
             bool bIsDate = Pubfunc.IsDate(realFilter);
             bool bIsNumeric = Pubfunc.IsNumeric(realFilter);
