@@ -64,9 +64,9 @@ public class ESMbTables20 : BOSet
                 nms = colval.Split(',');
                 for (len = nms.Length, i = 0; i < len; i++)
                 {
-                    // Every comma entry must contain "->", or indexing [1] throws. Only the part
-                    // after the arrow is kept, e.g. "TA01->X1" gives "X1".
-                    rtfsStd = nms[i].Split(new string[] { "->" }, StringSplitOptions.None)[1];
+                    // An entry may or may not contain "->". Only the part after the arrow is
+                    // kept, e.g. "TA01->X1" gives "X1", and "X2" stays "X2".
+                    rtfsStd = nms[i].Split(new string[] { "->" }, StringSplitOptions.None).Last();
                     Pubfunc.f_appItemToList(rtfsStd, ref rtfStdIds);
                 }
             }
@@ -209,7 +209,7 @@ public class ESMbTables20 : BOSet
             rttId = rs.get_fieldsInt("RttId", 0);
             // The group lookup runs only when RttId changes from the previous row, which relies on
             // the RttId ordering.
-            if (rttId != rttIdPrior)
+            if (rttId != rttIdPrior || fields == null)
             {
                 //档案分组不存在则新建
                 if (dictTables.TryGetValue(rttId, out tbl))
