@@ -369,6 +369,7 @@ public class ESNoticeRepo : BOSet
             {
 
                 // States 3 and 4 remove this app's notices for the case.
+                MainTable.ClearValuesAndFilter();
                 MainTable.SetFilter("RcId", rcId);
                 MainTable.SetFilter("AppId", m_oConnState.loginInfo.appId);
                 if (!MainTable.Delete(true))
