@@ -1342,7 +1342,7 @@ namespace ESOCO2Sync
                 dist = string.IsNullOrEmpty(oldDist.DistServerName) ? s.DistServer : oldDist;
             }
             _UploadSyncInfo(s, dist, true);
-            if (oldDist != null && !string.IsNullOrEmpty(oldDist.DistServerName) && oldDist.CheckSame(s.DistServer))
+            if (oldDist != null && !string.IsNullOrEmpty(oldDist.DistServerName) && !oldDist.CheckSame(s.DistServer))
             {
                 _UploadSyncInfo(s, s.DistServer, false);
             }
@@ -2533,17 +2533,17 @@ namespace ESOCO2Sync
                         {
                             if (!fld.IsIdentity)
                             {
-                                DBHelper.ModifyFldType(this.m_oDba, fld.DtName, oldFld.Name, fld.Name, fld.InnerType, fld.NotNull || fld.IsPk);
-                                DBHelper.ModifyFldType(this.m_oDba, fld.DtName + "_wi", oldFld.Name, fld.Name, fld.InnerType, fld.NotNull);
-                                DBHelper.ModifyFldType(this.m_oDba, fld.DtName + "_bak", oldFld.Name, fld.Name, fld.InnerType, fld.NotNull);
+                                DBHelper.ModifyFldType(dba, fld.DtName, oldFld.Name, fld.Name, fld.InnerType, fld.NotNull || fld.IsPk);
+                                DBHelper.ModifyFldType(dba, fld.DtName + "_wi", oldFld.Name, fld.Name, fld.InnerType, fld.NotNull);
+                                DBHelper.ModifyFldType(dba, fld.DtName + "_bak", oldFld.Name, fld.Name, fld.InnerType, fld.NotNull);
                             }
 
                             //自增列的字段修改,只能是字段名称不一样
                             if (fld.IsIdentity && fld.InnerType == oldFld.InnerType)
                             {
-                                DBHelper.ModifyFldName(this.m_oDba, fld.DtName, oldFld.Name, fld.Name);
-                                DBHelper.ModifyFldName(this.m_oDba, fld.DtName + "_wi", oldFld.Name, fld.Name);
-                                DBHelper.ModifyFldName(this.m_oDba, fld.DtName + "_bak", oldFld.Name, fld.Name);
+                                DBHelper.ModifyFldName(dba, fld.DtName, oldFld.Name, fld.Name);
+                                DBHelper.ModifyFldName(dba, fld.DtName + "_wi", oldFld.Name, fld.Name);
+                                DBHelper.ModifyFldName(dba, fld.DtName + "_bak", oldFld.Name, fld.Name);
                             }
                         }
                     }
