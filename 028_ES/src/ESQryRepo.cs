@@ -1176,11 +1176,14 @@ public class ESQryRepo : cBORepo
                         }
                     }
                 }
-                if (!string.IsNullOrEmpty(filterCond))
+                if (!string.IsNullOrEmpty(sqlKeyword))
                 {
-                    filterCond += " and ";
+                    if (!string.IsNullOrEmpty(filterCond))
+                    {
+                        filterCond += " and ";
+                    }
+                    filterCond = filterCond + "(" + sqlKeyword + ")";
                 }
-                filterCond = filterCond + "(" + sqlKeyword + ")";
             }
             else
             {
@@ -2274,6 +2277,7 @@ public class ESQryRepo : cBORepo
                 mobi = oUsers.get_fieldsText("MobilePhone");
                 email = oUsers.get_fieldsText("Email");
                 loginName = oUsers.get_fieldsText("UserLogin");
+                ClearErr();
                 rs = GetData(one, ref totalRowCount, ref tmpVar, 0, 1, "", "", false, "", CESEnum_OrdType.eOrderByNone, "", userId);
                 if (!m_err.HasError()&&!rs.eof)
                 {
