@@ -330,7 +330,11 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
 
             for (int i = 0; i < tasks.Count; i++)
             {
-                task = tasks.Item(i);
+                task = this.GetOne(tasks.Item(i).Id);
+                if (task == null)
+                {
+                    return (false);
+                }
 
                 // 如果任務裡只剩當前RTID的步驟就刪除整個任務
                 if (task.Steps.Count == 1)
