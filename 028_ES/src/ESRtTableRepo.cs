@@ -1505,6 +1505,7 @@ public class ESRtTableRepo : BOSet
 			fs1 = sheetIds.Split(',');
 			int id = 0;
 			int sheetId0 = 0;
+			BeginTrans(ref inTrans);
 			MainTable.ClearValues();
 			rtfTb.ClearValues();
 			for (int i = 0; i <= fs1.Length - 1; i++)
@@ -1932,7 +1933,7 @@ public class ESRtTableRepo : BOSet
 				{
 					if (!wefRepo.Save(t.AttchFields))
 					{
-						fldErr = false;
+						fldErr = true;
 						PushErr(wefRepo.ErrInfo);
 					}
 				}
@@ -2633,7 +2634,7 @@ public class ESRtTableRepo : BOSet
 			SQL += " where not exists(select 1 from " + tbSql + " where D.kk=R.kk)";
 			SQL += " and not exists(select 1 from " + cbSql + " where C.kk=R.kk)";
 			SQL += " union";
-			SQL += " select kk,rn,1 as cn," + flds1 + "," + fldMap1 + "," + flds2;
+			SQL += " select kk,1 as rn,rn as cn," + flds1 + "," + fldMap1 + "," + flds2;
 			SQL += " from " + cbSql;
 			SQL += " where not exists(select 1 from " + tbSql + " where D.kk=C.kk)";
 			SQL += " and not exists(select 1 from " + rtbSql + " where C.kk=R.kk)";
@@ -2848,11 +2849,11 @@ public class ESRtTableRepo : BOSet
                     dataVal = rs.get_fields(ifld, System.Reflection.Missing.Value);
                     if(rs.get_fieldType(ifld) == CLDBCommon.ESDataTypes.esDatetime&&dataVal!=null)
                     {
-                        if(tabParent.Fields.Item(rs.get_fieldName(ifld)).TimeFmt == CESEnum_TimeFmt.pureDate)
+                        if(tabParent.Fields.ItemById(int.Parse(rs.get_fieldName(ifld).Substring(1))).TimeFmt == CESEnum_TimeFmt.pureDate)
                         {
                             dataVal = dataVal.ToString().Split(' ')[0];
                         }
-                        else if(tabParent.Fields.Item(rs.get_fieldName(ifld)).TimeFmt == CESEnum_TimeFmt.pureTime)
+                        else if(tabParent.Fields.ItemById(int.Parse(rs.get_fieldName(ifld).Substring(1))).TimeFmt == CESEnum_TimeFmt.pureTime)
                         {
                             dataVal = dataVal.ToString().Split(' ')[1];
                         }
@@ -3616,9 +3617,10 @@ public class ESRtTableRepo : BOSet
 							}
 							if (fld.BaseType == CESEnum_BaseType.esBaseTypeDate && fld.TimeFmt == CESEnum_TimeFmt.pureTime && fullName!=null)
 							{
-								if(((DateTime)fullName).Year!=1899)
+								DateTime tm;
+								if(DateTime.TryParse(fullName.ToString(), out tm) && tm.Year!=1899)
 								{
-									fullName = new DateTime(1899, 12, 30, ((DateTime)fullName).Hour, ((DateTime)fullName).Minute, ((DateTime)fullName).Second);
+									fullName = new DateTime(1899, 12, 30, tm.Hour, tm.Minute, tm.Second);
 								}
 							}
 							ifEncrypt = false;
@@ -3792,24 +3794,30 @@ public class ESRtTableRepo : BOSet
                 }
             }
             string SQL = "update ES_RepCase set lstFiller=?,lstFillerName=?,lstFillDate=?";
+            string SQLBase = SQL;
             CLDBCommon.cESParams p0 = null;
             string rcIds1 = "";
-            for(int i = 0;i < rcIdArr.Length;i++)
+            for (int b = 0; b < rcIdArr.Length; b += 2000)
             {
-                rcIds1 += (i == 0 ? "" : " or ") + "RcId = ?";
-            }
-            SQL += " where " + rcIds1;
-            p0 = new CLDBCommon.cESParams();
-            p0.SetInt(0, "lstFiller", userId);
-            p0.SetText(1, "lstFillerName", userName);
-            p0.SetDate(2, "lstFillDate", DateTime.Now);
-            for (int i = 0; i < rcIdArr.Length; i++)
-            {
-                p0.SetText(3 + i, "RcId", rcIdArr[i]);
-            }
-            if (!m_oDba.ExecSql(ref SQL, p0))
-            {
-                ThrowError(m_oDba.errDescription);
+                int cnt = Math.Min(2000, rcIdArr.Length - b);
+                rcIds1 = "";
+                for(int i = 0;i < cnt;i++)
+                {
+                    rcIds1 += (i == 0 ? "" : " or ") + "RcId = ?";
+                }
+                SQL = SQLBase + " where " + rcIds1;
+                p0 = new CLDBCommon.cESParams();
+                p0.SetInt(0, "lstFiller", userId);
+                p0.SetText(1, "lstFillerName", userName);
+                p0.SetDate(2, "lstFillDate", DateTime.Now);
+                for (int i = 0; i < cnt; i++)
+                {
+                    p0.SetText(3 + i, "RcId", rcIdArr[b + i]);
+                }
+                if (!m_oDba.ExecSql(ref SQL, p0))
+                {
+                    ThrowError(m_oDba.errDescription);
+                }
             }
 			string opDesp = ResourceExternal.LoadResString("R23813", "批量修改表单");
 			for (int i = 0; i < rcIdArr.Length; i++)
