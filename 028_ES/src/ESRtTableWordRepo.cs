@@ -167,6 +167,7 @@ public class ESRtTableWordRepo:BOSet
         bo.Hidden = (MainTable.GetFldValue<int>("IfHidden", rowIndex) == 1);
         bo.Num = MainTable.GetFldValue<int>("Num", rowIndex);
         bo.Alias = MainTable.GetFldValue<string>("Alias", rowIndex);
+        bo.Required = (MainTable.GetFldValue<int>("Required", rowIndex) == 1);
         bo.Name = MainTable.GetFldValue<string>("DtName", rowIndex);
         bo.RealName = MainTable.GetFldValue<string>("RealName", rowIndex);
         // Created mirrors ES_DataTable.State through the view.
@@ -362,6 +363,7 @@ public class ESRtTableWordRepo:BOSet
             x.RealName = x.Name;
             ClearValues();
             SetBO(x, 0);
+            SubTable("ES_Rtfs").ClearValues();
             BeginTrans(ref flag);
             if (!Add(false, subTable, true)) return false;
             // Field ids are filled in only after the main row is added. Each field is then written
@@ -595,7 +597,7 @@ public class ESRtTableWordRepo:BOSet
                 }
                 if (x.Created)
                 {
-                    Create(ref x);
+                    if (!Create(ref x)) return false;
                 }
             }
             else
@@ -606,7 +608,7 @@ public class ESRtTableWordRepo:BOSet
                     // Since dba is an accessor and not a bool, this binds to the UpdateFlds(ref,
                     // IDBAccessor) overload below. That overload also deletes the field rows no
                     // longer in x.Fields.
-                    UpdateFlds(ref x, dba);
+                    if (!UpdateFlds(ref x, dba)) return false;
                 }
                 else
                 {
@@ -1096,7 +1098,11 @@ public class ESRtTableWordRepo:BOSet
             ClearValues();
             MainTable.SetFldValue("RttId", t.Id, t.Id);
             MainTable.SetFldValue("HasGrp", hasGrp?1:0);
-            MainTable.Update2DB(-1, "", "HasGrp");
+            if (!MainTable.Update2DB(-1, "", "HasGrp"))
+            {
+                SetErr(MainTable.ErrInfo);
+                return false;
+            }
             m_oRteWordRepo.UpdateOrdAndGrpOrFilter(t.Fields, "GrpNo,GrpOrdType,GrpSortFlds");
             // Recomputed after the field updates and inside the same transaction, so the template
             // flag sees this table's new HasGrp.
