@@ -241,6 +241,8 @@ public class ESSignRcRepo : BOSet
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
         MainTable.SetFilter("RtfId", rtfId);
+        if (!MainTable.GetList(false, "", "", false, 0, false))
+            ThrowError(MainTable.ErrInfo);
 
         // Reads row 0 of the main table into a new object.
         ESSignRcInfo retSet = getER(0);
