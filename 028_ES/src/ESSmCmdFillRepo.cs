@@ -625,10 +625,9 @@ public class ESSmCmdFillRepo : BOSet
 
 
 
-            // Separators are used as case-insensitive regular expression patterns, not literal
-            // text.
+            // Separators are matched as literal text, ignoring case.
             string[] rows = System.Text.RegularExpressions.Regex.Split(xmlMain,
-                fs.SepaSigT, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+                System.Text.RegularExpressions.Regex.Escape(fs.SepaSigT), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
 
             string[] tabInfo = fs.Spec.Split('|');
@@ -642,7 +641,7 @@ public class ESSmCmdFillRepo : BOSet
                 splitTmp = tabInfo[i].Split(',');
                 // Record i of the body belongs to table segment i of Spec.
                 fieldvalue = System.Text.RegularExpressions.Regex.Split(rows[i],
-                     fs.SepaSigR, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+                     System.Text.RegularExpressions.Regex.Escape(fs.SepaSigR), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
 
                 xTable = xDoc.CreateElement("t");
@@ -660,7 +659,7 @@ public class ESSmCmdFillRepo : BOSet
                     xRow.SetAttribute("n", (j + 1).ToString());
 
                     string[] tmp = System.Text.RegularExpressions.Regex.Split(fieldvalue[j],
-                        fs.SepaSigF, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+                        System.Text.RegularExpressions.Regex.Escape(fs.SepaSigF), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
                     for (int m = 1; m < splitTmp.Length; m++)
                     {
@@ -731,7 +730,7 @@ public class ESSmCmdFillRepo : BOSet
         }
 
         string[] rows = System.Text.RegularExpressions.Regex.Split(xmlStr,//rows表示分隔后各个表的信息
-            fs.SepaSigT, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            System.Text.RegularExpressions.Regex.Escape(fs.SepaSigT), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
         string[] tableSpec = fs.Spec.Split('|');
 
@@ -750,7 +749,7 @@ public class ESSmCmdFillRepo : BOSet
             }
 
             rowFs = System.Text.RegularExpressions.Regex.Split(rows[i],
-               fs.SepaSigR, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+               System.Text.RegularExpressions.Regex.Escape(fs.SepaSigR), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
 
 
 
