@@ -447,6 +447,7 @@ public class ESSmsSettingRepo : BOSet
             {
                 return false;
             }
+            smsSetting.__n280381b4c8703632d91e387f();
             // The log entry is written only after a successful commit, outside the transaction.
             ESLogItem item = new ESLogItem(ResourceExternal.Name(36607), ResourceExternal.Name(36607), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
             this.sysLogRepo.Add(item);
