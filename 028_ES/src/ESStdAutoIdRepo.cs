@@ -547,7 +547,7 @@ public class ESStdAutoIdRepo : BOSet
     {
         // The rule is cached by name and reloaded only when a different name is asked for, so
         // later changes to the same rule are not seen by this instance.
-        if (this._StdAutoIdInfo.Name != idName)
+        if (this._StdAutoIdInfo == null || this._StdAutoIdInfo.Name != idName)
         {
             _StdAutoIdInfo = GetOne(idName);
         }
@@ -1946,6 +1946,8 @@ public class ESStdAutoIdRepo : BOSet
         // here, and rcId is placed in the SQL text with quotes doubled, null counting as "".
         string rcIdSql = (rcId ?? "").Replace("'", "''");
         m_oDba.BeginTrans();
+        try
+        {
         string dtName = "";
         for(int i=0;i<flds.Count;i++)
         {
@@ -1977,6 +1979,12 @@ public class ESStdAutoIdRepo : BOSet
             }
         }
         m_oDba.CommitTrans();
+        }
+        catch
+        {
+            m_oDba.RollbackTrans();
+            throw;
+        }
     }
     #endregion
 
