@@ -362,7 +362,7 @@ public class ESStdDropdownRepo : BOSet
             {
                 LogAction((int)MsgNo.del_logFunc, GetErrMsg((int)MsgNo.del_logDesc, ""), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
             }
-            return true;
+            return brt;
         }
         catch (Exception errs)
         {
