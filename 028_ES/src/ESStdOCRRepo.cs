@@ -29,7 +29,7 @@ public class ESStdOCRRepo : BOSet
 	{
 		// The base connection is opened first because m_oDba, which the helpers join next, comes
 		// from it.
-		base.Connect(st, otherDB);
+		base.Connect(st, otherDB, localDbKey);
 		m_ParamRepo.JoinTrans(m_oDba);//使用一个连接进行处理
 		m_IdxRepo.JoinTrans(m_oDba);
 	}
@@ -101,7 +101,7 @@ public class ESStdOCRRepo : BOSet
 	/// <returns></returns>
 	ESStdOCR Get_BO(int row = 0)
 	{
-		// Builds one template from main row "row" and attaches every loaded part row. It is marked
+		// Builds one template from main row "row" and attaches the loaded part rows whose StdId matches it. It is marked
 		// as already stored, and Id_0 keeps the loaded id.
 		ESStdOCR StdBO = new ESStdOCR();
 		StdBO.ExistsInDB = true;
@@ -116,6 +116,10 @@ public class ESStdOCRRepo : BOSet
 		// Parts are added in table order. An empty part table gives an empty ResultParts list.
 		for (int i = 0; i < partTable.RecordNum; i++)
 		{
+			if (partTable.GetFldValue<int>("StdId", i) != StdBO.Id)
+			{
+				continue;
+			}
 			ESOCRPart part = new ESOCRPart();
 			part.PartId = partTable.GetFldValue<int>("PartId", i);
 			part.PartName = partTable.GetFldValue<string>("PartName", i);
