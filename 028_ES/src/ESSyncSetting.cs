@@ -148,6 +148,10 @@ public class ESSyncSetting : BOItem
                 return true;
             }
         }
+        else if (!this.Scopes.ContainsKey(subServerId))
+        {
+            return false;
+        }
         else if (this.Scopes[subServerId] == null)
         {
             return true;
