@@ -596,13 +596,13 @@ public class ESSchedule : BOItem
 				{
 					nextTime = nextTime.AddMonths(CycleNum);
 
-					// AddMonths clamps but never moves to month end, so a last-day schedule is
-					// reset to the end of the new month: 30 Apr plus one month gives 30 May,
-					// corrected to 31.
-					if (MonthDay == 0)
+					// AddMonths clamps but never moves to month end, so a last-day or clamped
+					// schedule is reset to its day, or the end of the new month: 30 Apr plus one
+					// month gives 30 May, corrected to 31.
+					if (MonthDay == 0 || MonthDay > nextTime.Day)
 					{
 						baseTime = nextTime.AddMonths(1);
-						nextTime = new DateTime(nextTime.Year, nextTime.Month, new DateTime(baseTime.Year, baseTime.Month, 1).AddDays(-1).Day, nextTime.Hour, nextTime.Minute, nextTime.Second);
+						nextTime = new DateTime(nextTime.Year, nextTime.Month, Math.Min(MonthDay == 0 ? 32 : MonthDay, new DateTime(baseTime.Year, baseTime.Month, 1).AddDays(-1).Day), nextTime.Hour, nextTime.Minute, nextTime.Second);
 					}
 				}
 				break;
