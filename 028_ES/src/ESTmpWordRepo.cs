@@ -712,9 +712,10 @@ public class ESTmpWordRepo : cBORepo
         // on SQL Server and "||" on the others.
         string sqlDepend = string.Format(@"select DtId from ES_DataTable  dt where IsView = 1 and CharIndex( ',' {1} DtName {1} ',',(select ',' {1} BaseTables {1} ',' from ES_ViewTable where DtId = '{0}')) > 0 and CharIndex('sys_',dtName) = 0", dtId, m_oDba.DBMSType == DBMSTypes.eSQLServer? "+": "||");
         // CharIndex exists only on SQL Server, so the function name is swapped here for PostgreSQL
-        // and Firebird. The argument order written above is kept as is.
+        // and Firebird, and PostgreSQL also takes the "substring in string" form. The argument
+        // order written above is kept as is.
         if (m_oDba.DBMSType == DBMSTypes.ePostgreSQL)
-            sqlDepend = sqlDepend.Replace("CharIndex", "position");
+            sqlDepend = sqlDepend.Replace("CharIndex", "position").Replace(",(select", " in (select").Replace("'sys_',dtName", "'sys_' in dtName");
         else if (m_oDba.DBMSType == DBMSTypes.eFirebird)
             sqlDepend = sqlDepend.Replace("CharIndex", "fcharindex");
         cESParams prm = new cESParams();
