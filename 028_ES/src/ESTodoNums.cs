@@ -196,6 +196,11 @@ public class MbTodoList : DBQry
                 if (tpl.IndexDesc.IndexOf(o.DtName + "." + fldRealName) > -1)
                 {
                     dtName = o.DtName;
+                    if (("," + dts + ",").IndexOf("," + dtName + "_wi,") < 0)
+                    {
+                        dts += "," + dtName + "_wi";
+                        cond2 += " and ES_v_Todo.RcId = " + dtName + "_wi.ExcelServerRcId";
+                    }
                     if (filter.Contains("\""))
                     {
                         filter = filter.Replace(" ", "").Replace("\"", "");
@@ -228,8 +233,6 @@ public class MbTodoList : DBQry
                     }
                 }
             }
-            dts += "," + dtName + "_wi";
-            cond2 = " and ES_v_Todo.RcId = " + dtName + "_wi.ExcelServerRcId";
         }
         if (cond != "")
         {
