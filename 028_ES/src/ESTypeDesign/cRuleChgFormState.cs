@@ -195,6 +195,8 @@ namespace ESTypeDesign
                 MyWhere = MyWhere.Replace(cRuleBase.cst_SysVar_RcId, string.Format("{0}.RcId", ssAlias));
                 MyWhere = MyWhere + string.Format(" and {0}.RcId=@rcId", ssAlias);
             }
+            else
+                MyWhere = string.Format("where {0}.RcId=@rcId", ssAlias);
 
             string sSet = "";
             // Each usage sets its state flag to 1 and its InServer flag to 0. Any other usage
