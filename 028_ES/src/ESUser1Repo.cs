@@ -411,8 +411,16 @@ public class ESUser1Repo : BOSet
             // The main row update and the history insert share one transaction. A failure in
             // either one, or in the audit log, leaves the old password in place through EndTrans
             // in the finally block.
-            MainTable.Update2DB(-1, "", "UserPwd,PwdDate,PwdType,P2");
-            pwdHisTable.Add2DB(-1, "UserId,Pwd,PwdType");
+            if (!MainTable.Update2DB(-1, "", "UserPwd,PwdDate,PwdType,P2"))
+            {
+                SetErr(MainTable.ErrInfo);
+                return false;
+            }
+            if (!pwdHisTable.Add2DB(-1, "UserId,Pwd,PwdType"))
+            {
+                SetErr(pwdHisTable.ErrInfo);
+                return false;
+            }
             // When the connection has no logged-in user yet, such as during a forced change before
             // login completes, the changed user is recorded as the actor. This gives the audit
             // entry below a user to attribute the change to.
