@@ -134,6 +134,10 @@ public class ESUserConnSvr1Repo : BaseDBOperator
 
 
             en verifyLvl = (en)connApplyInfo.userVerifyLevel;
+            if (verifyLvl == en.notVerifyPwd && !toLogin)
+            {
+                verifyLvl = en.normal;
+            }
 
             if (connApplyInfo.noAuthFromCmd)
             {
@@ -151,7 +155,10 @@ public class ESUserConnSvr1Repo : BaseDBOperator
 
             if (!string.IsNullOrEmpty(connApplyInfo.loginAddtional) && validateLoginAddtional(connApplyInfo))
             {
-                verifyLvl = en.notVerifyPwd;
+                if (toLogin)
+                {
+                    verifyLvl = en.notVerifyPwd;
+                }
             }
 
             if (ExternalVerify.IDMLdapVerify(tmpConnState, connApplyInfo.loginName, connApplyInfo.pwd))
@@ -909,7 +916,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
             ret = Authenticate_LDAP3(ldapHost, ldapPort, baseDN, bindDN, bindPwd, "dn", dn, pwd,out errNumber, true);
             if (!ret)
             {
-               Authenticate_LDAP(ldapHost, ldapPort, baseDN, bindDN, bindPwd, "dn", dn, pwd,out errNumber, true);
+               ret = Authenticate_LDAP(ldapHost, ldapPort, baseDN, bindDN, bindPwd, "dn", dn, pwd,out errNumber, true);
             }
         }
         else
@@ -919,7 +926,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                 ret = Authenticate_LDAP3(ldapHost, ldapPort, baseDN, bindDN, bindPwd, si.LDLoginNameProp, loginName, pwd, out errNumber, forceAuth);
                 if (!ret)
                 {
-                   Authenticate_LDAP(ldapHost, ldapPort, baseDN, bindDN, bindPwd, si.LDLoginNameProp, loginName, pwd, out errNumber, forceAuth);
+                   ret = Authenticate_LDAP(ldapHost, ldapPort, baseDN, bindDN, bindPwd, si.LDLoginNameProp, loginName, pwd, out errNumber, forceAuth);
                 }
             }
             else
@@ -927,7 +934,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                 ret = Authenticate_LDAP3(ldapHost, ldapPort, baseDN, bindDN, bindPwd, "dn", dn, pwd, out errNumber, forceAuth);
                 if (!ret)
                 {
-                    Authenticate_LDAP(ldapHost, ldapPort, baseDN, bindDN, bindPwd, "dn", dn, pwd, out errNumber, forceAuth);
+                    ret = Authenticate_LDAP(ldapHost, ldapPort, baseDN, bindDN, bindPwd, "dn", dn, pwd, out errNumber, forceAuth);
                 }
             }
 
