@@ -369,7 +369,7 @@ public class ESViewClassRepo : BOSet
     /// b is a comma-separated name chain from the root. Each name is looked up under the previous
     /// level's id, starting at 0, and created when missing. For example "A,B" finds or creates A
     /// under 0, then B under A. The method returns the last level's id, or 0 for null or empty
-    /// input.
+    /// input or when creating a level fails.
     /// </summary>
     internal int GetOrCreateByFullName(string b)
     {
@@ -414,7 +414,11 @@ public class ESViewClassRepo : BOSet
                     {
                         o.FullName = o.Name;
                     }
-                    this.AddItem(ref o);
+                    bool flag4 = this.AddItem(ref o);
+                    if (!flag4)
+                    {
+                        return 0;
+                    }
                     o2 = o;
                 }
             }
