@@ -155,8 +155,11 @@ public class ESWaterMarking : BOItem
             byte[] arr = Convert.FromBase64String(str);
             using (MemoryStream ms = new MemoryStream(arr))
             {
-                Bitmap bmp = new Bitmap(ms);
-                return bmp;
+                using (Bitmap src = new Bitmap(ms))
+                {
+                    Bitmap bmp = new Bitmap(src);
+                    return bmp;
+                }
             }
         }
         catch
