@@ -24,6 +24,8 @@ public class ESWebApi : BOItem
     /// 请求url
     /// </summary>
     public string ApiUrl;
+    private string apiUrlBase;
+    private string apiUrlBuilt;
     public ESWebApiTabs RequestTabs = new ESWebApiTabs();
     public ESWebApiTabs ResponseTabs = new ESWebApiTabs();
     /// <summary>
@@ -785,6 +787,11 @@ public class ESWebApi : BOItem
             }
             if (this.PathParams != null)
             {
+                if ((apiUrlBuilt == null) || (ApiUrl != apiUrlBuilt))
+                {
+                    apiUrlBase = ApiUrl;
+                }
+                var url = apiUrlBase;
                 foreach (ESWebApiFld fld in this.PathParams.Flds)
                 {
                     string str2 = this.PathParams.TabName;
@@ -794,10 +801,12 @@ public class ESWebApi : BOItem
                         obj2 = "";
                     }
                     // Path parameters are put in by plain text replacement of each field's FldName
-                    // in ApiUrl. ApiUrl itself is overwritten, so later calls start from the url
-                    // with the values already in place.
-                    ApiUrl = ApiUrl.Replace(fld.FldName, obj2.ToString());
+                    // in the url. Each call starts from the url as it was before any values were
+                    // put in, and ApiUrl is then set to the result.
+                    url = url.Replace(fld.FldName, obj2.ToString());
                 }
+                ApiUrl = url;
+                apiUrlBuilt = url;
             }
             if (string.IsNullOrEmpty(this.RequestData))
             {
