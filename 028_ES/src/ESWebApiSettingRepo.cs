@@ -89,7 +89,12 @@ public class ESWebApiSettingRepo : BOSet
                     return false;
             }
 
-            return this.CommitTrans(ref isDebug);
+            bool ok = this.CommitTrans(ref isDebug);
+            if (ok)
+            {
+                x.__n280381b4c8703632d91e387f();
+            }
+            return ok;
         }
         catch(Exception ex)
         {
@@ -172,9 +177,8 @@ public class ESWebApiSettingRepo : BOSet
 
     public ESWebApiSettings GetList(bool onlyEnable = false)
     {
-        // Only values are cleared, not the filter, unlike GetOne and Delete, so an Enable filter
-        // set by an earlier call can remain.
-        this.ClearValues();
+        // Values and the filter are both cleared, as in GetOne and Delete.
+        this.ClearValuesAndFilter();
         try
         {
             ESWebApiSettings r = new ESWebApiSettings();
@@ -204,7 +208,7 @@ public class ESWebApiSettingRepo : BOSet
     public bool UpdateToken(string appKey, string token, DateTime expDate)
     {
         this.ClearErr();
-        this.ClearValues();
+        this.ClearValuesAndFilter();
         // Updates every row with this AppKey and writes only the Token and TokenExpDate columns.
         MainTable.SetFilter("AppKey", appKey);
         MainTable.SetFldValue("Token", token);
