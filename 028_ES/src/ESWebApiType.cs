@@ -231,12 +231,11 @@ public class ESWebApiTab
             if (flag2)
             {
                 int num = array.Length - 1;
-                do
+                while (text.IndexOf("['") == -1)
                 {
                     text = array[num - 1] + "." + text;
                     num--;
                 }
-                while (text.IndexOf("['") == -1);
                 text = text.Replace("['", "");
                 text = text.Replace("']", "");
             }
