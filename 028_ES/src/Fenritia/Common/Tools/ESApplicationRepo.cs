@@ -1022,7 +1022,7 @@ namespace Fenritia.Common.Tools
                 }
                 ClearValuesAndFilter();
                 sub = SubTable("ES_BkPlan");
-                sub.SetFilterIn("TaskId", taskIds);
+                sub.SetFilterIn("TaskId", taskIds, true);
                 r1 = sub.Delete();
                 if (!r1)
                 {
@@ -1032,7 +1032,7 @@ namespace Fenritia.Common.Tools
                 ClearValuesAndFilter();
                 sub = SubTable("ES_AutoTask");
                 sub.SetFilter("TaskType", CESEnum_AutoTaskType.BackupDB);
-                sub.SetFilterIn("TaskId", taskIds);
+                sub.SetFilterIn("TaskId", taskIds, true);
                 r1 = sub.Delete();
                 if (!r1)
                 {
@@ -1066,7 +1066,7 @@ namespace Fenritia.Common.Tools
                 }
                 ClearValuesAndFilter();
                 sub = SubTable("ES_LogBkPlan");
-                sub.SetFilterIn("TaskId", taskIds);
+                sub.SetFilterIn("TaskId", taskIds, true);
                 r1 = sub.Delete();
                 if (!r1)
                 {
@@ -1076,7 +1076,7 @@ namespace Fenritia.Common.Tools
                 ClearValuesAndFilter();
                 sub = SubTable("ES_AutoTask");
                 sub.SetFilter("TaskType", CESEnum_AutoTaskType.BackupLog);
-                sub.SetFilterIn("TaskId", taskIds);
+                sub.SetFilterIn("TaskId", taskIds, true);
                 r1 = sub.Delete();
                 if (!r1)
                 {
@@ -1241,6 +1241,10 @@ namespace Fenritia.Common.Tools
             {
                 SetErr("Error in ESApplicationRepo.Attach:" + e.Message, CESEnum_ErrType.Customed, "");
                 return false;
+            }
+            finally
+            {
+                EndTrans(isTrans);
             }
         }
 
@@ -1547,6 +1551,7 @@ namespace Fenritia.Common.Tools
             proc.StartInfo.Arguments = pars;
             proc.Start();
             proc.StandardInput.AutoFlush = true;
+            proc.StandardError.ReadToEnd();
             proc.WaitForExit();
             proc.Close();
 
