@@ -58,6 +58,11 @@ public class FormLayoutInfo : ESBaseObj
     {
         //获取界面信息
         _MbFuncInfo = MbFuncInfoRepo.GetOne(ObjID);
+        if (MbFuncInfoRepo.ErrInfo.ErrNumber != (int)CGERPErrs.NoErr || _MbFuncInfo == null)
+        {
+            this.ErrInfo.SetError(MbFuncInfoRepo.ErrInfo.ErrDescription, CESEnum_ErrType.Customed);
+            return false;
+        }
         // A FormList of 0 means the screen has no form list, and MbFormList then stays null.
         if (_MbFuncInfo.FormList != 0)
         {
