@@ -54,7 +54,7 @@ namespace Galriro
             AddFldInMain("UpdTime", ESDataTypes.DateTime, "", "");
 
 
-            MainTable.AddAk("RoleName", 0);
+            MainTable.AddAk("GName", 0);
 
 
 
@@ -194,6 +194,7 @@ namespace Galriro
         {
 
             ClearValues();
+            MainTable.ClearFilter();
             MainTable.SetFilter("GId", id);
             return GetOne_();
         }
@@ -202,6 +203,7 @@ namespace Galriro
         {
 
             ClearValues();
+            MainTable.ClearFilter();
             MainTable.SetFilter("GName", name);
             return GetOne_();
 
