@@ -390,6 +390,10 @@ public abstract class IDBM20 : BOSet
         {
             this.ThrowError(dbtRepo.ErrInfo);
         }
+        if (dts.Count == 0 || dts.Item(0).Fields.Count == 0)
+        {
+            return true;
+        }
         string fld = dts.Item(0).Fields.Item(0).RealName;
         string fldb = SqlHelper.AddSquareBrackets(fld, dba.DBMSType);
         return fld == fldb;
@@ -535,7 +539,7 @@ public abstract class IDBM20 : BOSet
                 if (tab.Style != CESEnum_TabStyle.simple)
                 {
                     // 创建rn序号索引时会自动删除原有的索引
-                    DBHelper.CreateIndex(this.m_oDba, tabName, string.Format("{0}_{1}", tabName, "idxrn"), SqlHelper.SysFldName(CESEnum_SysFld.sysRn), false, false, true);
+                    DBHelper.CreateIndex(dba, tabName, string.Format("{0}_{1}", tabName, "idxrn"), SqlHelper.SysFldName(CESEnum_SysFld.sysRn), false, false, true);
                 }
 
                 // 创建_wi表的必要索引
