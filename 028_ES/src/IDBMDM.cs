@@ -85,8 +85,6 @@ public class IDBMDM : IDBM20
 				return false;
 			}
 			#endregion
-			if (!DropDB(db))
-				return false;
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
 			{
@@ -99,6 +97,8 @@ public class IDBMDM : IDBM20
 				manageTool = Path.Combine(manageTool, "bin");
 			}
 			#endregion
+			if (!DropDB(db))
+				return false;
 			string dimpOutput = "";
 			string cmdArgs = "\"{9}\" \"\"\"{0}\"\"\"/\"\"\"{1}\"\"\"@{2}:{3} " +
 				"DIRECTORY=\"{4}\" FILE=\"{5}\" REMAP_SCHEMA=\"{6}\" " +
