@@ -156,8 +156,6 @@ public class IDBMKingbaseES : IDBM20
 				return false;
 			}
 			#endregion
-			if (!DropDB(db)) return false;
-			if (!CreateDB(db, "")) return false;
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
 			{
@@ -169,6 +167,8 @@ public class IDBMKingbaseES : IDBM20
 				return false;
 			}
 			#endregion
+			if (!DropDB(db)) return false;
+			if (!CreateDB(db, "")) return false;
 			string kbrestoreOutput = "";
 			string cmdExec = string.Format("\"{7}\" -U{0} -9{1} -h{2} -p{3} -dESMasterDB -g\"{4}\" -G\"{5}\" -e \"{6}\"", 
 				st.uid, dbPwd, st.dbServer, st.dbPort, remapSchema, db, backupFile,
