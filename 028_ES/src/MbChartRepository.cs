@@ -72,13 +72,14 @@ public class MbChartRepository : BOSet
     #region private methods
     /// <summary>
     /// Reads row i of the last query and also loads all items of that chart, so each chart costs
-    /// one extra query. PageId is not copied back, so charts read here carry PageId 0.
+    /// one extra query.
     /// </summary>
     MbChart _dbRow2Chart(int i = 0)
     {
         var x = new MbChart();
         x.ChartId = MainTable.GetFldValue<Int32>("ChartId", i);
         x.TabId = MainTable.GetFldValue<Int32>("TabId", i);
+        x.PageId = MainTable.GetFldValue<Int32>("PageId", i);
         x.RangeId = MainTable.GetFldValue<Int32>("RangeId", i);
         x.ShowTitle = MainTable.GetFldValue<Int32>("ShowTitle", i);
         x.Exchange = MainTable.GetFldValue<Int32>("Exchange", i);
@@ -187,6 +188,7 @@ public class MbChartRepository : BOSet
             // chart.
             x.ChartId = MainTable.GetFldValue<Int32>("ChartId", 0);
             //5 保存图形分项
+            if (x.Items != null)
             foreach (var i in x.Items)
             {
                 i.ChartId = x.ChartId;
@@ -230,9 +232,9 @@ public class MbChartRepository : BOSet
                 SetErr(MainTable.ErrInfo);
                 return false;
             }
-            // Returning here skips CommitTrans; EndTrans then runs with b as BeginTrans left it.
+            // With no items listed, only the chart row is deleted and the transaction is committed.
             if (x.Items == null)
-                return true;
+                return CommitTrans(ref b);
             //4 删除图形项
             foreach(var item in x.Items)
             {
@@ -326,6 +328,8 @@ public class MbChartRepository : BOSet
         pChart.Type = node.GetAttribute("Type");
         pChart.Style = node.GetAttribute("Style");
         pChart.Ind = Int32.Parse(node.GetAttribute("Ind"));
+        if (node.HasAttribute("Exchange"))
+            pChart.Exchange = Int32.Parse(node.GetAttribute("Exchange"));
 
         //3 items
         var itemsNode =(XmlElement)node.SelectSingleNode("MbChartItems");
