@@ -694,9 +694,13 @@ public class MbFuncInfoRepository : BOSet
             MainTable.SetFilter("LinkId", rtId);
             MainTable.GetList();
 
+            List<MbFuncInfo> objs = new List<MbFuncInfo>();
             for (int r = 0; r < MainTable.RecordNum; r++)
             {
-                MbFuncInfo obj = FillFrom(r);
+                objs.Add(FillFrom(r));
+            }
+            foreach (MbFuncInfo obj in objs)
+            {
                 if (!this.Delete(obj))
                 {
                     return false;
@@ -1439,6 +1443,7 @@ public class MbFuncInfoRepository : BOSet
 
             sql = string.Format(sql, listId.ToString());
             m_oDba.ExecSql(ref sql);
+            fn.FormList = listId;
         }
         else//目前自主布局手机端只支持一维表
         {
