@@ -183,7 +183,10 @@ public partial class MbInventoryListRepository : BOSet
 				SetErr(MainTable.ErrInfo);
 				return false;
 			}
-		    // Only the items held in x.Items are removed; ItemAdvs are not deleted here.
+		    // Only the items held in x.Items and x.ItemAdvs are removed.
+		    fpi.JoinTrans(dba);
+		    fpj.JoinTrans(dba);
+		    if (x.ItemAdvs != null && !DeleteListLayoutItems(x.ItemAdvs)) { return false; }
 		    if (!DeleteListLayoutItems(x.Items)) { return false; }  
 			return CommitTrans(ref bTrans_);
 		}
