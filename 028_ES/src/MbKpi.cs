@@ -376,7 +376,7 @@ public class MbKpi : BOItem
                 {
                     // 从【基础查询】=>【表关联】复制的，需要用【数据关联条件】中取关
                     // 在【基础查询】=>【表定义】定义的关联关系
-                    if (Pubfunc.f_itemExists(sub.DtName, jcDt) || !JoinCond.Contains("\"" + sub.DtName + "."))
+                    if (Pubfunc.f_itemExists(sub.DtName, jcDt) || !(JoinCond ?? "").Contains("\"" + sub.DtName + "."))
                     {
                         // Each sub-table's joins are unwrapped so that all of them can be
                         // concatenated under a single <joins> root at the next step.
