@@ -250,7 +250,8 @@ public class MbKpiRepository : BOSet
             }
             if (x.Items == null)
             {
-                return true;
+                cx1.SetDataRef(Enum_DataRef_RefType.eRefInMbKpi, x.KPId.ToString(), "", "", "", "", "");
+                return CommitTrans(ref isTopTrans);
             }
             foreach (var rbo in x.Items)
             {
@@ -587,7 +588,8 @@ public class MbKpiRepository : BOSet
             if (int.TryParse(str, out id))
             {
                 var kpi = GetOne(id);
-                OneClickAddKpiFromMbKpis(kpi, specParam1, specParam2);
+                if (kpi != null)
+                    OneClickAddKpiFromMbKpis(kpi, specParam1, specParam2);
             }
         }
     }
