@@ -94,7 +94,7 @@ public class MbListItemRepository : BOSet
         {
             string picPath = MainTable.GetFldSource("Img", index);
             string targetPath = chartFilePath(l.ConstContent);
-            if (targetPath != null)
+            if (targetPath != null && System.IO.File.Exists(picPath))
             {
                 System.IO.File.Copy(picPath, targetPath, true);
                 System.IO.File.Delete(picPath);
@@ -228,10 +228,15 @@ public class MbListItemRepository : BOSet
             if (x.ShowType == Enum_ListItemType.Grid)
             {
                 x.ListItemId = MainTable.GetFldValue<int>("ListItemId");
+                _mbListItemGridRepository.JoinTrans(this.dba);
                 foreach (var g in x.GridCols)
                 {
                     g.ListItemId = x.ListItemId;
-                    _mbListItemGridRepository.Save(g);
+                    if (!_mbListItemGridRepository.Save(g))
+                    {
+                        SetErr(_mbListItemGridRepository.ErrInfo);
+                        return false;
+                    }
                 }
             }
 
