@@ -114,7 +114,12 @@ public class MbTmpClassRepository : BOSet
                     return false;
                 }
             }
-            return CommitTrans(ref isBegined);
+            if (!CommitTrans(ref isBegined))
+            {
+                return false;
+            }
+            x.ExistsInDB = true;
+            return true;
         }
         catch (Exception ex)
         {
