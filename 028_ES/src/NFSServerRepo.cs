@@ -229,14 +229,22 @@ public class NFSServerRepo : BOSet
             if (server.ExistsInDB || server.OriginalServerId != 0)
             {
                 _setValue(server);
-                MainTable.Update2DB();
+                if (!MainTable.Update2DB())
+                {
+                    SetErr(MainTable.ErrInfo);
+                    return false;
+                }
             }
             else 
             {                
                 int nfsServerId = DBHelper.GetSysId(st, CESEnum_SysId.SysIdNFSServerId, 1);
                 server.ServerId = nfsServerId;
                 _setValue(server);
-                MainTable.Add2DB();
+                if (!MainTable.Add2DB())
+                {
+                    SetErr(MainTable.ErrInfo);
+                    return false;
+                }
             }
             return CommitTrans(ref bro);
         }
