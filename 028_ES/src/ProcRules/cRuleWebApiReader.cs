@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
 using System.Runtime.InteropServices;
+using System.Text.RegularExpressions;
 
 using Newtonsoft.Json;
 
@@ -335,12 +336,12 @@ namespace ProcRules
                                                 if (oTab.Fields.ItemById(fId).HeadMark == 1)
                                                 {
                                                     oNew1.AppendChild(oF);
-                                                    s = s.Replace(tTempAlias + ".F" + fId.ToString(), atopTempName + "_rn.F" + fId.ToString());
+                                                    s = Regex.Replace(s, Regex.Escape(tTempAlias + ".F" + fId.ToString()) + @"(?!\d)", atopTempName + "_rn.F" + fId.ToString());
                                                 }
                                                 if (oTab.Fields.ItemById(fId).HeadMark == 2)
                                                 {
                                                     oNew2.AppendChild(oF);
-                                                    s = s.Replace(tTempAlias + ".F" + fId.ToString(), atopTempName + "_cn.F" + fId.ToString());
+                                                    s = Regex.Replace(s, Regex.Escape(tTempAlias + ".F" + fId.ToString()) + @"(?!\d)", atopTempName + "_cn.F" + fId.ToString());
                                                 }
                                             }
                                         }
@@ -509,18 +510,18 @@ namespace ProcRules
 
             if (oColWheres.Count > 0) vSql0 += " where " + Set2String_(oColWheres, " and ");
             if (oColGroupBys.Count > 0) vSql0 += " group by " + Set2String_(oColGroupBys, ",");
-            if (oColHavings.Count > 0) vSql0 += " having " + Set2String_(oColHavings, ",");
+            if (oColHavings.Count > 0) vSql0 += " having " + Set2String_(oColHavings, " and ");
 
             // This has to run before LIMIT and ORDER BY are appended, so both apply to the wrapped
             // outer query. The order-by columns are prefixed with "a." to match.
             _downOnlyFillback(ref vSql0, ref oColOrderBys);
 
-            if (TopN > 0 && _dbType == DBMSTypes.dbSqlite) vSql0 += " limit " + TopN;
-
             if (oColOrderBys.Count > 0)
             {
                 vSql0 += " order by " + Set2String_(oColOrderBys, ",");
             }
+
+            if (TopN > 0 && _dbType == DBMSTypes.dbSqlite) vSql0 += " limit " + TopN;
 
             s = vSql0;
 
@@ -802,7 +803,7 @@ namespace ProcRules
             if (oUpRelaTabs.Count > 0) s1 += " from " + Set2String_(oUpRelaTabs, ",", true, " as ", false);
             if (oUpWheres.Count > 0) s1 += " where " + Set2String_(oUpWheres, " and ");
             if (oUpGroupBys.Count > 0) s1 += " group by " + Set2String_(oUpGroupBys, ",");
-            if (oUpHavings.Count > 0) s1 += " having " + Set2String_(oUpHavings, ",");
+            if (oUpHavings.Count > 0) s1 += " having " + Set2String_(oUpHavings, " and ");
             s = s1;
         }
 
