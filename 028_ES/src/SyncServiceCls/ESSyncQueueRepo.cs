@@ -32,6 +32,7 @@ namespace SyncServiceCls
         Dictionary<string, ESRtTables> m_dctRtUsedInQueue = new Dictionary<string, ESRtTables>();
         ESCasePic m_oESCasePic = new ESCasePic();
         cRepCaseRepo m_oRcRepo = new cRepCaseRepo();
+        private bool m_picLinkCleared;
         #endregion
         #region 初始化
 
@@ -385,6 +386,7 @@ namespace SyncServiceCls
                 foreach (int subServer in lstBySub.Keys)
                 {
                     newXmlDoc();
+                    m_picLinkCleared = false;
                     lst = lstBySub[subServer];
                     XmlElement recNode;
                     foreach (ESSyncQueue o in lst)
@@ -802,10 +804,11 @@ namespace SyncServiceCls
                 // pics and links
 
                 string tempPath = Pubfunc.FileSpec(AppDomain.CurrentDomain.BaseDirectory, "PicLink") + System.IO.Path.DirectorySeparatorChar;
-                if (System.IO.Directory.Exists(tempPath))
+                if (!m_picLinkCleared && System.IO.Directory.Exists(tempPath))
                 {
                     System.IO.Directory.Delete(tempPath, true);
                 }
+                m_picLinkCleared = true;
                 Dictionary<string, string> pics = new Dictionary<string, string>();
                 Dictionary<string, string> links = new Dictionary<string, string>();
                 if (!string.IsNullOrEmpty(picNoList))
@@ -1283,7 +1286,7 @@ namespace SyncServiceCls
                             {
                                 continue;
                             }
-                            m.Undo(o.WiId, ref oRcId2, ref nextWfs, ref oRtn, o.UndoNext, null);
+                            m.Undo(wiId, ref oRcId2, ref nextWfs, ref oRtn, o.UndoNext, null);
                             break;
                         #endregion
                         #region repear
