@@ -373,6 +373,7 @@ namespace WCFServiceWebRole1.ESData
             }
 
             if (!GetOne(false, "", "", true)) return null;
+            if (MainTable.RecordNum <= 0) return null;
 
             oStd = GetBO0_(0);
             return oStd;
