@@ -115,12 +115,14 @@ public class WaterMarking
             if (Type == 0)
             {
                 //主意对于文字类型是根据水印文字和大小的来确定图片大小
-                imggfx = Graphics.FromImage(new Bitmap(9999, 9999));
+                Bitmap measureBitmap = new Bitmap(9999, 9999);
+                imggfx = Graphics.FromImage(measureBitmap);
                 // A FontSize of 0 falls back to 12 points, the same as the draw step, so the
                 // measured size matches the drawn size.
                 Font font = new Font(FontName, FontSize == 0 ? 12 : FontSize, FontStyle.Bold);
                 SizeF size = imggfx.MeasureString(Word, font);
                 imggfx.Dispose();
+                measureBitmap.Dispose();
                 MaxWidth = (int)size.Width;
                 // Adds the vertical rise of the rotated text and then enlarges both sides by 1.5
                 // for margin. Example: width 100, height 20 at 30° gives rise 50, so height is
@@ -496,7 +498,7 @@ public class WaterMarking
             d = size.Height;
             angle = Angle - 180;
         }
-        else if (Angle > 270 && Angle < 360)
+        else if (Angle >= 270 && Angle < 360)
         {
             c = size.Height;
             d = size.Width;
@@ -539,8 +541,8 @@ public class WaterMarking
             angle = Angle - 270;
         }
         angle = (float)(angle / 180f * Math.PI);
-        posPoint.X = (float)((c / 2) * Math.Cos(angle) + (d / 2) * Math.Cos(angle));
-        posPoint.Y = (float)(Height - (c / 2) * Math.Sin(angle) - (d / 2) * Math.Sin(angle));
+        posPoint.X = (float)((c / 2) * Math.Cos(angle) + (d / 2) * Math.Sin(angle));
+        posPoint.Y = (float)(Height - (c / 2) * Math.Sin(angle) - (d / 2) * Math.Cos(angle));
         return posPoint;
     }
 
@@ -568,7 +570,7 @@ public class WaterMarking
             d = size.Height;
             angle = Angle - 180;
         }
-        else if (Angle > 270 && Angle < 360)
+        else if (Angle >= 270 && Angle < 360)
         {
             c = size.Height;
             d = size.Width;
