@@ -237,6 +237,7 @@ public class WxMpRepository : BOSet
                 // The new key is written into the caller's object, so it can be saved again as an
                 // update.
                 x.Id = this.MainTable.GetFldValue<int>("Id");
+                x.Id_0 = x.Id;
             }
             else
             {
