@@ -288,8 +288,8 @@ public class Ad
             cls = list[0].View == 0 ? "win" : "web";
         }
         // The slide width must match the carousel width in the CSS for each layout: 640 for
-        // .carousel.web; "win" uses 350 for a 280-pixel-wide box.
-        var w = cls == "win" ? 350 : 640;
+        // .carousel.web; 280 for the default .carousel used by "win".
+        var w = cls == "win" ? 280 : 640;
         foreach (var ad in list)
         {
             var link = "";
