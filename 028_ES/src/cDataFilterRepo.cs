@@ -219,11 +219,11 @@ public class cDataFilterRepo : BOSet
     /// <param name="x">数据过滤器</param>
     public bool SetDataFilter(ref CESType_DataFilter x)
     {
+        // A DfId of 0 means a new filter. Its id is drawn from SysIdDFId before staging
+        // because SetDataFilter writes DfId.
+        bool isAdd = x.DfId == 0;
         try
         {
-            // A DfId of 0 means a new filter. Its id is drawn from SysIdDFId before staging
-            // because SetDataFilter writes DfId.
-            bool isAdd = x.DfId == 0;
             if (isAdd)
             {
                 x.DfId = DBHelper.GetSysId(m_oDba, CESEnum_SysId.SysIdDFId);
@@ -244,6 +244,10 @@ public class cDataFilterRepo : BOSet
                 // previously saved values.
                 x.UpdateSaveState();
             }
+            else if (isAdd)
+            {
+                x.DfId = 0;
+            }
             return result;
         }
         catch (Exception ex)
@@ -251,6 +255,10 @@ public class cDataFilterRepo : BOSet
             // Exceptions are turned into an error message and false, so the caller never receives
             // them.
             SetErr(@"Error in cDataFilterRepo.SetDataFilter: " + ex.Message);
+            if (isAdd)
+            {
+                x.DfId = 0;
+            }
             return false;
         }
     }
