@@ -140,7 +140,7 @@ public class cESDbQueryRepo : BaseDBOperator
                                     lstParams.SetText(iPseudoArgIndex, name, value, false, false, op);
                                     break;
                             }
-                            Pubfunc.f_appItemToList(name + op + "'" + value.Replace("'", "''") + "'", ref filterCondSql, " and ");
+                            Pubfunc.f_appItemToList(name + " " + op + " '" + value.Replace("'", "''") + "'", ref filterCondSql, " and ");
                         }
 
                         iPseudoArgIndex++;
@@ -1123,7 +1123,7 @@ public class cESDbQueryRepo : BaseDBOperator
                                 joinCond = subTabJoinMainCondDic[condSubTab.DtName];
                             }
                             //子列表(从表)的条件，通过与主表的关联条件转为exists子查询
-                            Pubfunc.f_appItemToList(string.Format("exists (select 1 from {0} where {1} and {2})", SqlHelper.AddSquareBrackets(tabName, dba.DBMSType), joinCond, whereDic[tabName]), 
+                            Pubfunc.f_appItemToList(string.Format("exists (select 1 from {0} as {3} where {1} and {2})", SqlHelper.AddSquareBrackets(dicTabNameReal.ContainsKey(tabName) ? dicTabNameReal[tabName] : tabName, dba.DBMSType), joinCond, whereDic[tabName], SqlHelper.AddSquareBrackets(tabName, dba.DBMSType)), 
                             ref where, " and ");
                         }
                     }
@@ -1176,15 +1176,15 @@ public class cESDbQueryRepo : BaseDBOperator
                         while (!rs.eof){
                            CESType_DataFilterCond filterData = new CESType_DataFilterCond() ;
                            //以子表(从表)连接主表的连接字段为输出字段遍历
-                           foreach (string subtabFieldName in joinMainFlds[subTab.DtName].Keys){
-                               ESDBField fld = dbTabs.FindFld(subTab.DtName, subtabFieldName);
+                           foreach (KeyValuePair<string, string> joinPair in joinMainFlds[subTab.DtName]){
+                               ESDBField fld = dbTabs.FindFld(subTab.DtName, joinPair.Value);
                                CESType_DataFilterCondItem condItem = new CESType_DataFilterCondItem()
                                {
                                    Logic="and",
                                    BaseType = fld.BaseType,
                                    FName = fld.RealName,
                                    op = "=",
-                                   v = rs.get_fields(subtabFieldName , "").ToString()
+                                   v = rs.get_fields(joinPair.Key , "").ToString()
                                };
 
                                filterData.CondList.Add(condItem);
@@ -1207,8 +1207,8 @@ public class cESDbQueryRepo : BaseDBOperator
                     //从参数合成的selectSQL选择功能
                     strSql = SqlHelper.MakeSql(fields, from, where, orderby, false, subTab.IsDistinct, 0, 0, DBMSTypes.DBMSVoid);
                     dtTotal = 0;
-                    rs = SqlHelper.getPageData (dba, strSql , 0  , 0 , ref dtTotal ,  st.dbMajorVersion );
-                    rss.Add(subTab.DtName, rs);
+                    IESRecordset subRs = SqlHelper.getPageData (dba, strSql , 0  , 0 , ref dtTotal ,  st.dbMajorVersion );
+                    rss.Add(subTab.DtName, subRs);
                 }
             }
             return rss;
