@@ -350,13 +350,6 @@ public partial class cESM : BaseDBOperator
             //必须清空写入的表，否则跨表的SQL，因数据问题结果可能会变。
             this.yn.dgs();
             IDBAccessor dba = new IDBAccessor();
-            // dba receives one recordset per table of rtts, which CreateData reads back by
-            // position.
-            if (!rep.GetRtData(ref dba, tmpWord.RtId, rtts, false, rcIds))
-            {
-                this.SetErr(rep.ErrInfo);
-                return false;
-            }
 
             string exportType;
             // PdfOnly templates are written as .pdf; otherwise the template's own extension is
@@ -373,6 +366,13 @@ public partial class cESM : BaseDBOperator
             // One output file is written per record id, named by the template's naming rule.
             foreach (string rcId in rcIds.Split(','))
             {
+                // dba receives one recordset per table of rtts, which CreateData reads back by
+                // position.
+                if (!rep.GetRtData(ref dba, tmpWord.RtId, rtts, false, rcId))
+                {
+                    this.SetErr(rep.ErrInfo);
+                    return false;
+                }
                 Dictionary<string, Dictionary<string, object>> fldValue = this.CreateData(rcId, rtts, dba);
                 fileName = tmpWord.MakeFileName(CESEnum_TmpWordNamingRule.reCreate, fldValue, rcId, rtts) + "." + exportType;
                 int r=XmlWord.FillDataToWord(tmpWord, fldValue, Pubfunc.FileSpec(savePath, fileName), this.st,false);
@@ -897,7 +897,10 @@ public partial class cESM : BaseDBOperator
                     }
                     t.SetFldValue(fld, str, i);
                 }
-                t.Update2DB(-1, wherestr, fld);
+                if (!t.Update2DB(-1, wherestr, fld))
+                {
+                    this.ThrowError(t.ErrInfo);
+                }
 
 
 
