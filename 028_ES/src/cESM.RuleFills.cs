@@ -345,6 +345,7 @@ public partial class cESM : BaseDBOperator
             if (pos < 0)
             {
                 fileDir = DBHelper.GetKKWkDir(base.m_oConnState, wkDirKey);
+                xlsFile = fileDir + Path.DirectorySeparatorChar + xlsFile;
             }
             else
             {
@@ -682,7 +683,10 @@ public partial class cESM : BaseDBOperator
                 {
                     eSUser.DispName = dispName;
                 }
-                eSUser.DeptId = ((eSDept == null) ? rootDept.Id : eSDept.Id);
+                if (deptFullName != "notSetManner" || eSUser.Id == 0)
+                {
+                    eSUser.DeptId = ((eSDept == null) ? rootDept.Id : eSDept.Id);
+                }
                 if (login != "")
                 {
                     eSUser.Login = login;
