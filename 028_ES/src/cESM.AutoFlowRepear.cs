@@ -427,7 +427,7 @@ public partial class cESM : BaseDBOperator
             bool justFirst = !tmpExists && rs.rowCount > 1;
             while (!tmpExists && !rs.eof)  //YQC-751
             {
-                if (skipEmpty)
+                if (skipEmpty && keyFld != null)
                 {
                     object keyVal = rs.get_fields("F" + keyFld.Id.ToString());
                     bool isEmpty = keyVal == null || keyVal.ToString() == "";
