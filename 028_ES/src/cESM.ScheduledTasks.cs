@@ -276,7 +276,7 @@ public partial class cESM : BaseDBOperator
                     if (iRtStateCnt == 0)
                     {
                         dctToCommit = GetTasksToCommit(yj.UserId, false);
-                        if (dctToCommit.Count == 0) { break; }
+                        if (dctToCommit.Count == 0 || !HasUntriedTask(dctToCommit, lstErr2attemptCommit)) { break; }
                     }
                     else
                     {
@@ -459,6 +459,21 @@ public partial class cESM : BaseDBOperator
         }
 
         return dct意义待定;
+    }
+
+    /// <summary>
+    /// Returns true when at least one returned task has not failed yet.
+    /// </summary>
+    private static bool HasUntriedTask(Dictionary<string, string> dct, List<string> failed)
+    {
+        foreach (string sVal in dct.Values)
+        {
+            foreach (string sRt in sVal.Split(new string[] { "##@@" }, StringSplitOptions.None))
+            {
+                if (!failed.Contains(sRt)) { return true; }
+            }
+        }
+        return false;
     }
 
     /// <summary>
