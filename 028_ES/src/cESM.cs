@@ -363,7 +363,7 @@ public partial class cESM : BaseDBOperator
 
         ESStdTreeRepo treeRepo = new ESStdTreeRepo();
         treeRepo.JoinTrans(this);
-        filter.stdType = CESEnum_StdType.stdList;
+        filter.stdType = CESEnum_StdType.stdTree;
         ESStdTrees trees = treeRepo.GetAll(filter, true, true);
         if (trees == null)
             ThrowError(treeRepo.ErrInfo);
