@@ -359,7 +359,7 @@ public class cESMapRepo : cBORepo
             }
             mapTable.SetFldValue("BGImgLayout", (int)map.BGImgLayout, 0, false);
             // The map row is written keyed by mapId.
-            mapTable.Update2DB(-1, "mapId", "mapName");
+            mapTable.Update2DB(-1, "mapId", "mapName,BGColor,BGImg,BGImgLayout");
             return CommitTrans(ref autoTrans);
 
         }
