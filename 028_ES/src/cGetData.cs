@@ -751,6 +751,7 @@ public class cGetData : BOSet
             string SQL_OrderBy;
             if (!string.IsNullOrEmpty(sortName))
             {
+                sortName = sortName.AddSquareBrackets(this.m_oDba.DBMSType);
                 SQL_OrderBy = sortName + ((sortType == CESEnum_OrdType.eOrderByAsc) ? " asc" : " desc");
             }
             else
@@ -1120,10 +1121,12 @@ public class cGetData : BOSet
             SqlCols_all = "", SqlTables_done = "", SqlWhere_done = "",
             SqlTables_todo = "", SqlWhere_todo = "",
             SqlOrderBy_user = "", hiddenCols = "", showTable = "", showCols = "";
+        bool transBegun = false;
         try
         {
             initTmpTables(rtts, rtId, userId, null);
             m_oDba.BeginTrans();
+            transBegun = true;
             _GetData_initSql(rtId, tname, ref SqlCols_all, ref SqlTables_done, ref SqlWhere_done, ref SqlTables_todo, ref SqlWhere_todo,
                 ref SqlOrderBy_user, ref hiddenCols, ref showTable, ref showCols, showField,
                 grpFilter, dataFilterXml, likeStr, "", "", likeFlds, true, false, true);
@@ -1175,6 +1178,10 @@ public class cGetData : BOSet
         }
         catch (Exception ee)
         {
+            if (transBegun)
+            {
+                m_oDba.RollbackTrans();
+            }
             throw ee;
         }
     }
@@ -1431,6 +1438,10 @@ public class cGetData : BOSet
 
     private void _GetData_parseShowField(string showField, ref string showTable, ref string showFlds, ref string showFldsDt)
     {
+        if (string.IsNullOrEmpty(showField))
+        {
+            return;
+        }
         xd.LoadXml(showField);
         XmlElement root = xd.DocumentElement;
         string fldName = "";
@@ -1685,6 +1696,7 @@ public class cGetData : BOSet
         bool encrypted = false;
         foreach (XmlElement node in root.ChildNodes)
         {
+            encrypted = false;
             rttId = int.Parse(Pubfunc.getNodeAttr(node, "rttId", ""));
             rtfId = Pubfunc.getNodeAttr(node, "rtfId", "");
             condType = Pubfunc.getNodeAttr(node, "type", 0);
@@ -2175,7 +2187,7 @@ public class cGetData : BOSet
                 case 4:
                     if (expSpec == "")
                     {
-                        return;
+                        continue;
                     }
                     ruleSql = "";
                     ruleParams.Clear();
