@@ -115,7 +115,10 @@ public abstract class IDBM20 : BOSet
                             try
                             {
                                 i++;
-                                dba.ExecSql(ref str2, (cESParams)null, null, false, null);
+                                if (!dba.ExecSql(ref str2, (cESParams)null, null, false, null))
+                                {
+                                    throw new Exception(dba.errDescription);
+                                }
                                 dba.CommitTrans();
                                 break;
                             }
@@ -151,7 +154,10 @@ public abstract class IDBM20 : BOSet
                     try
                     {
                         j++;
-                        dba.ExecSql(ref str2, (cESParams)null, null, false, null);
+                        if (!dba.ExecSql(ref str2, (cESParams)null, null, false, null))
+                        {
+                            throw new Exception(dba.errDescription);
+                        }
                         dba.CommitTrans();
                         break;
                     }

@@ -429,7 +429,11 @@ public class cIDBM : BOSet
             BeginTrans(ref bRet);
             sSql = string.Format(
                 "restore verifyonly from disk = '{0}'", QuoteLiteral(bkFile));
-            this.m_oDba.ExecSql(ref sSql, null, null, false);
+            if (!this.m_oDba.ExecSql(ref sSql, null, null, false))
+            {
+                SetErr(this.m_oDba.errDescription, CESEnum_ErrType.Customed, "");
+                return false;
+            }
             return CommitTrans(ref bRet);
         }
         catch (Exception eError)
@@ -542,7 +546,8 @@ public class cIDBM : BOSet
             int prot = 0;
             string catalog = "";
             // A linked server that does not exist counts as already removed.
-            if (!CheckLinkSvrExists(name, ref dbmsType, ref dataSrc, ref prot, ref catalog))
+            if (!CheckLinkSvrExists(name, ref dbmsType, ref dataSrc, ref prot, ref catalog)
+                && this.MainTable.RecordNum == 0)
             {
                 return true;
             }
@@ -684,17 +689,15 @@ public class cIDBM : BOSet
                 dba.ExecSql(ref sSql, oPams, null, false);
             }
 
-            // A login mapping is added only when uid is given. Only the Access branch sets
-            // parameters 1 and 2, and the other types pass just the server name.
+            // A login mapping is added only when uid is given. Every type passes the server
+            // name with the remote user and password.
             if (!string.IsNullOrEmpty(uid))
             {
-                sSql = "sp_addlinkedsrvlogin @rmtsrvname = ?, @useself = 'False', @locallogin = NULL";
+                sSql = "sp_addlinkedsrvlogin @rmtsrvname = ?, @useself = 'False', @locallogin = NULL, @rmtuser = ?, @rmtpassword = ?";
+                oPams.Clear();
                 oPams.SetText(0, "name", name);
-                if (dbmsType == DBMSTypes.DBMS_Access)
-                {
-                    oPams.SetText(1, "uid", uid);
-                    oPams.SetText(2, "pwd", pwd);
-                }
+                oPams.SetText(1, "uid", uid);
+                oPams.SetText(2, "pwd", pwd);
                 m_oDba.ExecSql(ref sSql, oPams, null, false);
             }
 
@@ -838,7 +841,10 @@ public class cIDBM : BOSet
                     {
                         try
                         {
-                            oDba.ExecSql(ref script);
+                            if (!oDba.ExecSql(ref script))
+                            {
+                                throw new Exception(oDba.errDescription);
+                            }
                             oDba.CommitTrans();
                         }
                         catch (Exception eError)
@@ -869,7 +875,10 @@ public class cIDBM : BOSet
             {
                 try
                 {
-                    oDba.ExecSql(ref script);
+                    if (!oDba.ExecSql(ref script))
+                    {
+                        throw new Exception(oDba.errDescription);
+                    }
                     oDba.CommitTrans();
                 }
                 catch (Exception eError)
