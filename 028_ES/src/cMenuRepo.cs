@@ -354,11 +354,15 @@ public class cMenuRepo : BOSet
       while (!rds.eof)
       {
         objId = rds.get_fieldsInt("ObjId");
-        // Group items get the same "M" prefix that cMenus.Add uses, so the ContainsKey check
-        // matches groups already added.
+        // Group and micro-app items get the same "M" or "V" prefix that cMenus.Add uses, so the
+        // ContainsKey check matches entries already added.
         if (rds.get_fieldsText("ItmType") == "M")
         {
           key = "M" +rds.get_fieldsText("Id");
+        }
+        else if (rds.get_fieldsText("ItmType") == "V")
+        {
+          key = "V" + rds.get_fieldsText("Id");
         }
         else
         {
@@ -458,11 +462,11 @@ public class cMenuRepo : BOSet
       rt.MenuPath = ts.GetFldValue<string>("MenuPath", rwNo_0);
       rt.Path = ts.GetFldValue<string>("Path", rwNo_0);
 
-      // With all users the same template can come back in several rows, so rows whose Id is
-      // already a key in the result are skipped.
+      // With all users the same template can come back in several rows, so rows whose key (Id
+      // with the prefix cMenus.Add uses) is already in the result are skipped.
       if (userId == 0)
       {
-        if (!result.ContainsKey(rt.Id))
+        if (!result.ContainsKey((rt.ItmType == "M" || rt.ItmType == "V" ? rt.ItmType : "") + rt.Id))
         {
           result.Add(rt);
         }
