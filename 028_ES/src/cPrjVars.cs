@@ -325,9 +325,9 @@ public class cWfTask
             x.SetAttribute("JointNum", "0");
             x.SetAttribute("JointNumType", "0");
             x.SetAttribute("ifJointData", IfJointData ? "1" : "0");
-            x.SetAttribute("NewrtId", RtIdNew);
-            x.SetAttribute("pIdNew", PIdNew.ToString());
-            x.SetAttribute("NewtId", TIdNew.ToString());
+            x.SetAttribute("NewrtId", TType == CESEnum_wfTaskType.InTask ? RtIdFrom : RtIdNew);
+            x.SetAttribute("pIdNew", (TType == CESEnum_wfTaskType.InTask ? PIdFrom : PIdNew).ToString());
+            x.SetAttribute("NewtId", (TType == CESEnum_wfTaskType.InTask ? TIdFrom : TIdNew).ToString());
             x.SetAttribute("saveCaption", SaveCaption);
             x.SetAttribute("savePrompt", SavePrompt);
             x.SetAttribute("QuickOpen", QuickOpen ? "1" : "0");
@@ -437,9 +437,9 @@ public class cWfTask
             // as they were. TNameNew is read in both cases.
             if (convert)
             {
-                RtIdNew = Pubfunc.getNodeAttr(e, "NewrtId", "");
-                PIdNew = Pubfunc.getNodeAttr(e, "pIdNew", 0);
-                TIdNew = Pubfunc.getNodeAttr(e, "NewtId", 0);
+                sRtIdNew = Pubfunc.getNodeAttr(e, "NewrtId", "");
+                nPIdNew = Pubfunc.getNodeAttr(e, "pIdNew", 0);
+                nTIdNew = Pubfunc.getNodeAttr(e, "NewtId", 0);
             }
             else
             {
