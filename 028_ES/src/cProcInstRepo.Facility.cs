@@ -752,7 +752,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         {
             cWorkflowRepo wfRepo = new cWorkflowRepo();
             wfRepo.Connect(st);
-            cWfTask task = wfRepo.GetOneTask(autoTaskId);
+            cWfTask task = wfRepo.GetOneTask(w.TId);
             //注册传入参数
             SendDoneNotice(oper, task, w, anchorTaskType, remark);
             committed = gxd.ExistsComedInSameStageWi(w, oper.UserId);
