@@ -214,9 +214,9 @@ public partial class cProcInstRepo : BOSet1
         sql += " where exists(select 1 from ES_WorkItem where ESSystem..ES_ImQ.SourceId = ES_WorkItem.wiId";
         sql += " and rcId in (" + rcIdList + "))";
         sql = sql + " and AppId=" + this.st.loginInfo.appId;
-        if (this.m_oDba.DBMSType != DBMSTypes.Access)
+        if (this.m_oDba.DBMSType != DBMSTypes.SqlServer)
         {
-            // Every DBMS except Access is given a single dot between the database and table names.
+            // Only SQL Server accepts the "db..table" form; other DBMSs get "db.table".
             sql = sql.Replace("ESSystem..", "ESSystem.");
         }
         this.m_oDba.ExecSql(ref sql, parameters, null, false, null);
