@@ -532,24 +532,37 @@ public class cRelaMgr : BOSet
         // side.
         this.ClearValuesAndFilter();
         bool succ = false;
-        this.BeginTrans(ref succ);
+        try
+        {
+            this.BeginTrans(ref succ);
 
-        //与表单的关联
-        this.MainTable.SetFilter("DOC_ID", docId, "=");
-        this.MainTable.Delete(true);
+            //与表单的关联
+            this.MainTable.SetFilter("DOC_ID", docId, "=");
+            this.MainTable.Delete(true);
 
-        this.ClearValuesAndFilter();
-        BOTable linkTable = this.SubTable("ES_DMDOC_LINK");
-        linkTable.SetFilter("DOC_ID", docId, "=");
-        linkTable.Delete();
+            this.ClearValuesAndFilter();
+            BOTable linkTable = this.SubTable("ES_DMDOC_LINK");
+            linkTable.SetFilter("DOC_ID", docId, "=");
+            linkTable.Delete();
 
-        this.ClearValuesAndFilter();
-        // This second delete catches rows where docId is the link target.
-        linkTable.SetFilter("LINKTO_DOC_ID", docId, "=");
-        linkTable.Delete();
+            this.ClearValuesAndFilter();
+            // This second delete catches rows where docId is the link target.
+            linkTable.SetFilter("LINKTO_DOC_ID", docId, "=");
+            linkTable.Delete();
 
-        this.CommitTrans(ref succ);
-        return true;
+            this.CommitTrans(ref succ);
+            return true;
+        }
+        catch (System.Exception error)
+        {
+            this.SetErr("Error in cRelaMgr.DeleteDocRela: " + error.Message, CESEnum_ErrType.Customed);
+            this.RollbackTrans(ref succ);
+            return false;
+        }
+        finally
+        {
+            this.EndTrans(succ);
+        }
     }
 
     #endregion 删除文档关联
