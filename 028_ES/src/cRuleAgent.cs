@@ -259,8 +259,22 @@ public class cRuleAgent:BaseDBOperator
 
     void AppendWhere(ref string sql, string where)
     {
-        if (InsertAtKeyword(ref sql, " where ", where + " and "))
+        if (InsertAtKeyword(ref sql, " where ", "(" + where + ") and ("))
         {
+            string lower = sql.ToLower();
+            int condStart = lower.IndexOf(" where ") + " where ".Length + where.Length + 8;
+            // The original condition ends where the group by, order by, limit or a following
+            // statement begins.
+            int condEnd = sql.Length;
+            foreach (string end in new string[] { " group by ", " order by ", " limit ", ";" })
+            {
+                int pos = lower.IndexOf(end, condStart);
+                if (pos >= 0 && pos < condEnd)
+                {
+                    condEnd = pos;
+                }
+            }
+            sql = sql.Substring(0, condEnd) + ")" + sql.Substring(condEnd);
             return;
         }
 
@@ -812,6 +826,7 @@ public class cRuleAgent:BaseDBOperator
 
     public bool ApplyQry(bool hasMatchRng, ref bool needFill, ref bool bFillNotMatched, ref string insBatch, ref bool expanded, ref int totalNo, bool expandThenReturn = false, int blankRowsCount = 0, string caxLocalDb = "", object caxCaller = null, int pageSize = 0, int pageNo = 0, bool getLinkFile = false)
     {
+        bool inTrans = true;
         try
         {
             needFill = false;
@@ -922,7 +937,7 @@ public class cRuleAgent:BaseDBOperator
             }
 
             EnsureLocalDba();
-            bool inTrans = m_oLocalDba.inTrans;
+            inTrans = m_oLocalDba.inTrans;
             if (!inTrans)
             {
                 m_oLocalDba.BeginTrans();
@@ -949,6 +964,10 @@ public class cRuleAgent:BaseDBOperator
 
                 if (expandThenReturn && expanded)
                 {
+                    if (!inTrans && m_oLocalDba.inTrans)
+                    {
+                        m_oLocalDba.RollbackTrans();
+                    }
                     return true;
                 }
 
@@ -1008,6 +1027,10 @@ public class cRuleAgent:BaseDBOperator
                     if (!casePic.bzx(m_oLocalDba, m_tCaseInfo.KK, picsByDb[key], true, false))
                     {
                         SetErr(casePic.ErrInfo);
+                        if (!inTrans && m_oLocalDba.inTrans)
+                        {
+                            m_oLocalDba.RollbackTrans();
+                        }
                         return false;
                     }
                 }
@@ -1053,6 +1076,10 @@ public class cRuleAgent:BaseDBOperator
                     if (!casePic.bzx(m_oLocalDba, m_tCaseInfo.KK, linksByDb[key], false, getLinkFile))
                     {
                         SetErr(casePic.ErrInfo);
+                        if (!inTrans && m_oLocalDba.inTrans)
+                        {
+                            m_oLocalDba.RollbackTrans();
+                        }
                         return false;
                     }
                 }
@@ -1068,11 +1095,19 @@ public class cRuleAgent:BaseDBOperator
         }
         catch (ESUserInputException ex)
         {
+            if (!inTrans && m_oLocalDba.inTrans)
+            {
+                m_oLocalDba.RollbackTrans();
+            }
             SetErr("Error in cRuleAgent.ApplyQry: " + ex.Message, CESEnum_ErrType.Customed, "");
             return false;
         }
         catch (Exception ex)
         {
+            if (!inTrans && m_oLocalDba.inTrans)
+            {
+                m_oLocalDba.RollbackTrans();
+            }
             SetErr("Error in cRuleAgent.ApplyQry: " + ex.Message + "\n  StackTrace:  " + ex.StackTrace, CESEnum_ErrType.Customed, "");
             return false;
         }
@@ -1371,12 +1406,9 @@ public class cRuleAgent:BaseDBOperator
                         }
                     }
 
-                    if (i == fieldCount - 1)
-                    {
-                        col++;
-                        ps.SetInt(col, "mark", m_oRuleQry.FillManner.HasMatchOp && rn > 0 ? 1 : 0, false, null);
-                    }
                 }
+                col++;
+                ps.SetInt(col, "mark", m_oRuleQry.FillManner.HasMatchOp && rn > 0 ? 1 : 0, false, null);
                 rs.MoveNext();
             }
 
