@@ -2970,6 +2970,7 @@ public class cRuleBase : BOItem
         bool useSysVarNow = false;
         string joinCond = "";
         string dtNamesTmp = dtNames;
+        string valueFromEditorOrig = valueFromEditor;
         XmlElement specsRoot = m_xmllUtil.CreateElement("specs");
 
         // The first spec is built with form data in memory (usedb 0). The second, built only when
@@ -2994,6 +2995,9 @@ public class cRuleBase : BOItem
         }
         specsRoot.AppendChild(guiSpecNode);
 
+        valueFromEditor = valueFromEditorOrig;
+        dtNamesTmp = dtNames;
+        joinCond = "";
         guiSpecNode =
             GetConditonSpec_(
             st, rtId, ref valueFromEditor,
