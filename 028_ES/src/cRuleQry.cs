@@ -725,7 +725,7 @@ public class cRuleQry : cRuleBase
         // having
         if (listIn_Where.Count > 0)
         {
-            szSql += " having " + Set2String_(listIn_Where, ",");
+            szSql += " having " + Set2String_(listIn_Where, " and ");
         }
 
         // order by

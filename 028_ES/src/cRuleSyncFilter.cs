@@ -121,9 +121,7 @@ public class cRuleSyncFilter : cRuleBase
 
         if (lstJoinHaving.Count > 0)
         {
-            // Multiple having parts are joined with commas, so only a single entry forms a usual
-            // having clause.
-            strSql = strSql + " having " + Set2String_(lstJoinHaving, ",");
+            strSql = strSql + " having " + Set2String_(lstJoinHaving, " and ");
         }
     }
 
