@@ -1196,6 +1196,7 @@ public class cRuleQryRepo:BOSet
                 System.Xml.XmlElement rttNode = null;
                 System.Xml.XmlElement rtfNode = null;
                 List<string> fldSqlList = new List<string>();
+                List<int> allRtfIds = new List<int>();
                 foreach (ESAttchField attch in attchFldList.Where(b=>b.AttchType== CESEnum_AttchFldType.ComputeFld))
                 {
                     cRule.FillManner.Add(attch.BindRtfId, attch.Name, attch.AttchExpr, Enum_RuleFillOp.esFillOpSetVal, CESEnum_OrdType.eOrderByNone, 1, true, attch.BaseType);
@@ -1208,16 +1209,17 @@ public class cRuleQryRepo:BOSet
                     foreach (ESRtField rtf in tab.Fields)
                     {
                         string rtfName = rtf.RealName;
-                        // This is a plain substring test, so a field whose real name is contained
-                        // in another field's name also matches. Every replacement runs on the same
-                        // expression string in field order.
-                        if (expr.Contains(rtfName))
+                        // The name must stand as a whole identifier, so a field whose real name is
+                        // contained in another field's name does not match. Every replacement runs
+                        // on the same expression string in field order.
+                        string rtfPattern = @"(?<!\w)" + System.Text.RegularExpressions.Regex.Escape(rtfName) + @"(?!\w)";
+                        if (System.Text.RegularExpressions.Regex.IsMatch(expr, rtfPattern))
                         {
                             // Simple tables refer to a field as the placeholder <F{id}>, which
                             // later becomes a spec param. Other table styles refer to it as
                             // alias.F{id} on the temp table. For example, field 12 on a block
                             // table becomes "alias.F12".
-                            expr= tab.Style == CESEnum_TabStyle.simple?expr.Replace(rtfName, string.Format("<F{0}>",rtf.Id)) : expr.Replace(rtfName, string.Format("{0}.F{1}",tabAlias,rtf.Id));
+                            expr= tab.Style == CESEnum_TabStyle.simple?System.Text.RegularExpressions.Regex.Replace(expr, rtfPattern, m => string.Format("<F{0}>",rtf.Id)) : System.Text.RegularExpressions.Regex.Replace(expr, rtfPattern, m => string.Format("{0}.F{1}",tabAlias,rtf.Id));
 
                             //区块
                             if (tab.Style != CESEnum_TabStyle.simple)
@@ -1266,9 +1268,10 @@ public class cRuleQryRepo:BOSet
                         
                     }
                     fldSqlList.Add(string.Format("{0} as F{1}",expr,attch.BindRtfId));
-                    // RelaRtfs is reassigned on every compute field, so only the field ids
-                    // referenced by the last compute field remain. rtfIds is rebuilt on each pass.
-                    cRule.Rela.RelaRtfs = string.Join<int>(",", rtfIds);
+                    // RelaRtfs is rebuilt on every compute field from the ids referenced by all
+                    // compute fields so far. rtfIds is rebuilt on each pass.
+                    allRtfIds.AddRange(rtfIds);
+                    cRule.Rela.RelaRtfs = string.Join<int>(",", allRtfIds.Distinct());
                 }
                 if (tab.Style != CESEnum_TabStyle.simple)
                 {
