@@ -344,8 +344,8 @@ public class cRuleUpd : cRuleBase
 			throw new ESUserInputException(35857, new string[] { this.FilterCond });
 		}
 
-		// Throws on an empty parse, so the following check always passes.
-		if (string.IsNullOrEmpty(strSqlParse))
+		// Throws only when parsing reported an error and produced nothing.
+		if (string.IsNullOrEmpty(strSqlParse) && !string.IsNullOrEmpty(this.m_oExp.ErrDescription))
 		{
 			throw new ESProgException(35858, new string[] { "RuleUpd._getSql_parseWhere: " + this.m_oExp.ErrDescription });
 		}
