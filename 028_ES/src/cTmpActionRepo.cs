@@ -172,6 +172,8 @@ public class cTmpActionRepo : BOSet
             node.SetAttribute("ObjType",((int)act.ObjType).ToString());
             node.SetAttribute("Type", ((int)act.Type).ToString());
             node.SetAttribute("Trigger", ((int)act.Trigger).ToString());
+            node.SetAttribute("TriggerLink", act.TriggerLink ? "1" : "0");
+            node.SetAttribute("JumpType", ((int)act.JumpType).ToString());
             node.SetAttribute("SheetName", act.SheetName);
             if (act.ObjType == CESEnum_TmpActObjType.Fld)
             {
@@ -301,6 +303,14 @@ public class cTmpActionRepo : BOSet
             act.ObjType = (CESEnum_TmpActObjType)int.Parse(item.GetAttribute("ObjType"));
             act.Type = (CESEnum_TmpActType)int.Parse(item.GetAttribute("Type"));
             act.Trigger= (CESEnum_TmpActTrigger)int.Parse(item.GetAttribute("Trigger"));
+            if (item.HasAttribute("TriggerLink"))
+            {
+                act.TriggerLink = item.GetAttribute("TriggerLink") == "1";
+            }
+            if (item.HasAttribute("JumpType"))
+            {
+                act.JumpType = (CESEnum_TmpActJumpType)int.Parse(item.GetAttribute("JumpType"));
+            }
             act.SheetName = item.GetAttribute("SheetName");
             if (act.ObjType == CESEnum_TmpActObjType.Fld)
             {
