@@ -1001,8 +1001,8 @@ public partial class cTmpRepo : cBORepo
             sourcePath = (string)btmPic.GetFldSource("Img", i);
             nweFilePath = btmPic.SourceFilePath + Path.DirectorySeparatorChar + picNO + fileType;
 
-            // A file already in the work folder is left in place. The copy and delete errors are
-            // ignored, so the source is deleted even when the copy failed.
+            // A file already in the work folder is left in place. When the copy fails the source
+            // is kept; delete errors are ignored.
             if (nweFilePath != sourcePath)
             {
                 try
@@ -1012,7 +1012,7 @@ public partial class cTmpRepo : cBORepo
                 }
                 catch
                 {
-
+                    continue;
                 }
                 try
                 {
