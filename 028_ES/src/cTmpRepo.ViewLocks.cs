@@ -211,6 +211,11 @@ public partial class cTmpRepo : cBORepo
                         //求隐藏字段并集（取并集）
 
                         s_hiddenflds = Pubfunc.f_setMixed(s_temp, s_hiddenflds, ',');
+                        if (string.IsNullOrEmpty(s_hiddenflds))
+                        {
+                            s_hiddenflds = "";
+                            HiddenNotNull = true;
+                        }
                     }
 
                 }
@@ -720,14 +725,21 @@ public partial class cTmpRepo : cBORepo
         IESRecordset rs = m_oDba.ExecQuery(strSQL, cp);
         string sResult = "";
         Stack<int> dependViewIdStack = new System.Collections.Generic.Stack<int>();
-        while (!rs.eof)
+        try
         {
-            // A view is pushed before its bases are pushed. Popping the stack reverses this order,
-            // so the result lists bases first. Example: with view 5 built on 3, the stack is 5
-            // then 3, and the result is "3,5".
-            dependViewIdStack.Push(rs.get_fieldsInt(0, 0));
-            getDependViewsAsc(rs.get_fieldsInt(0, 0), dependViewIdStack);
-            rs.MoveNext();
+            while (!rs.eof)
+            {
+                // A view is pushed before its bases are pushed. Popping the stack reverses this order,
+                // so the result lists bases first. Example: with view 5 built on 3, the stack is 5
+                // then 3, and the result is "3,5".
+                dependViewIdStack.Push(rs.get_fieldsInt(0, 0));
+                getDependViewsAsc(rs.get_fieldsInt(0, 0), dependViewIdStack);
+                rs.MoveNext();
+            }
+        }
+        finally
+        {
+            if (rs != null) rs.Dispose();
         }
 
         while (dependViewIdStack.Count > 0)
@@ -754,13 +766,20 @@ public partial class cTmpRepo : cBORepo
             strSQL = strSQL.Replace("CharIndex", "fcharindex");
         cESParams cp = new cESParams();
         IESRecordset rs = m_oDba.ExecQuery(strSQL, cp);
-        while (!rs.eof)
+        try
         {
-            dependViewId.Push(rs.get_fieldsInt(0, 0));
+            while (!rs.eof)
+            {
+                dependViewId.Push(rs.get_fieldsInt(0, 0));
 
-            getDependViewsAsc(rs.get_fieldsInt(0, 0),dependViewId);
+                getDependViewsAsc(rs.get_fieldsInt(0, 0),dependViewId);
 
-            rs.MoveNext();
+                rs.MoveNext();
+            }
+        }
+        finally
+        {
+            if (rs != null) rs.Dispose();
         }
     }
 
