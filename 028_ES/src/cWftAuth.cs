@@ -340,7 +340,8 @@ public class cWftAuth
         Scopes.Clear();
         nLevel = (XmlElement)nAuth.SelectSingleNode("AuthScopes");
         // When the AuthScopes node is missing, nLevel is null here.
-        Scopes.loadFromXml(nLevel,strRoleNames, vcRts);
+        if (nLevel != null)
+            Scopes.loadFromXml(nLevel,strRoleNames, vcRts);
         // If no scope survives loading, the setting falls back to Assign.
         if (Scopes.Count == 0)
             AuthType = CESEnum_wfAuthType.Assign;
