@@ -477,12 +477,13 @@ public class cWorkflow : BOItem
             cWfTask t = null, frTask = null, toTask = null, stTask = null, tempT = null;
 
             // For every route into a joint task, collects everything reachable from that joint.
-            // The name list s is shared across all such routes and is never reset.
+            // The name list s is reset for each such route.
             foreach (cWfLink r in Links)
             {
                 if (!CheckRoute(r, ref frTask, ref toTask)) { continue; }
                 if (toTask.TType != CESEnum_wfTaskType.JointTask) { continue; }
 
+                s = "";
                 stack.Push(toTask);
                 while (stack.Count > 0)
                 {
@@ -817,11 +818,11 @@ public class cWorkflow : BOItem
             for (int i = 0; i < sts.Length; i++)
             {
                 jt = sts[i];
-                if (GetTaskJoinInfo(jt, ref isJ))
+                if (GetTaskJoinInfo(jt, ref isJ) && OnCycle(jt, endTask.TName, startTask.TName))
                 {
                     hasJP = hei(jt, ref wjt, ref tp);
                     if (!hasJP) { throw new ESUserInputException(string.Format("循环中的 {0} 是汇合点，未找到其分支起始点，循环非法", jt)); }
-                    if (!Pubfunc.f_itemExists(wjt, allTs, ",")) { throw new ESUserInputException(string.Format("循环中的 {0} 是汇合点，其分支起始点 {1} 不在循环中，循环非法", jt, wjt)); }
+                    if (!OnCycle(wjt, endTask.TName, startTask.TName)) { throw new ESUserInputException(string.Format("循环中的 {0} 是汇合点，其分支起始点 {1} 不在循环中，循环非法", jt, wjt)); }
                 }
             }
 
@@ -832,6 +833,11 @@ public class cWorkflow : BOItem
             SetErr("Error in WorkFlow.CheckCycle: " + ex.Message, CESEnum_ErrType.Customed);
             return false;
         }
+    }
+
+    private bool OnCycle(string name, string fromName, string toName)
+    {
+        return (name == fromName || heg(fromName, name)) && (name == toName || heg(name, toName));
     }
 
     /// <summary>
