@@ -158,5 +158,18 @@ namespace ES_Tests
             Assert.Equal(copied.FindTask("S_1").TId, route.TId);
             Assert.Equal(copied.FindTask("S_2").TId, route.TTId);
         }
+
+        [Fact]
+        public void ATransfersSourceIsWrittenToTheWorkflowsXmlAsTheTableAndFieldItIsReadBackBy()
+        {
+            // The source as the designer's transfer grid sets it, "table.field".
+            cWfTask pass = new cWfTask { TType = CESEnum_wfTaskType.transTask, TName = "Pass on", ShapeName = "S_1" };
+            pass.DataTrans.Add(new CESType_wftDataTran { RtfNameFrom = "Orders.Amount", DtName = "Invoices", RtfNameTo = "Total", RtfIdTo = 7 });
+            cWorkflow wf = new cWorkflow { PName = "Orders" };
+            wf.AddTask(pass);
+            string xml = "";
+            Assert.True(wf.ToXml(ref xml), wf.ErrDescription);
+            Assert.Contains("rtfIdFromName=\"Orders.Amount\"", xml);
+        }
     }
 }
