@@ -152,5 +152,18 @@ namespace ES_Tests
             for (; !rs.eof; rs.MoveNext()) ids.Add(rs.get_fieldsInt("UserId", 0));
             return ids;
         }
+
+        /// <summary>A database script (IDBM20.ExecScriptFile, as the database tools run one) runs each batch and reports
+        /// the one that fails.</summary>
+        [Fact]
+        public void ScriptBatchThatFailsIsReportedAndTheOthersRun()
+        {
+            string t = db.Unique("scr"), file = System.IO.Path.GetTempFileName();
+            System.IO.File.WriteAllText(file, "insert into NoSuchTable values (1)\n;\ncreate table " + t + " (a int)\n;\n");
+            IDBM20 idbm = IDBMFactory.CreateIDBM(DBMSTypes.dmOpenGauss, db.Sys);
+            System.Exception e = Assert.ThrowsAny<System.Exception>(() => idbm.ExecScriptFile(EsDatabase.AppDb, file, db.Sys.uid, db.Sys.pwd));
+            Assert.Contains("NoSuchTable", e.Message);
+            Assert.True(DBHelper.CheckTableExists(db.Dba(), t));
+        }
     }
 }
