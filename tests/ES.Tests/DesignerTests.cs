@@ -146,5 +146,19 @@ namespace ES_Tests
             Assert.Equal(2, rs.rowCount);
             Assert.Equal(table.Id, rs.get_fieldsInt("ObjId"));
         }
+
+        /// <summary>A template's business object is found by its RtId (cBORepo.GetOneByRtId, as the mobile form
+        /// functions link one); an RtId that names none gives none.</summary>
+        [Fact]
+        public void ABusinessObjectIsFoundByItsRtIdAndAnUnknownRtIdGivesNone()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            cTmp t = db.NewTemplate(db.As(u), ref table);
+            CLModel.cBORepo repo = new CLModel.cBORepo();
+            repo.Connect(db.As(u), "", "");
+            Assert.Equal(t.RtId, repo.GetOneByRtId(t.RtId).RtId);
+            Assert.Null(repo.GetOneByRtId(db.Unique("rt")));
+        }
     }
 }
