@@ -103,6 +103,19 @@ namespace MiviBex.Web.Tests
             }
         }
 
+        /// <summary>A page behind the login sends a client without one to the login message, also when its query names the login.</summary>
+        [Fact]
+        public void PageBehindTheLoginSendsToTheLoginMessage()
+        {
+            using (var c = site.Client())
+            {
+                string page = c.GetStringAsync("Home/Step?ReturnUrl=" + Uri.EscapeDataString("/Account/Login")).Result;
+                string msg = System.Text.RegularExpressions.Regex.Match(page, "href='([^']+)'").Groups[1].Value;
+                Assert.StartsWith("../Help/Msg", msg);
+                Assert.Contains("id=\"msg\"", c.GetStringAsync(new Uri(new Uri(c.BaseAddress, "Home/Step"), msg)).Result);
+            }
+        }
+
         [Fact]
         public void SharedBoardOpensByItsLink()
         {
