@@ -259,6 +259,18 @@ namespace MiviBex.Web.Tests
         }
 
         [Fact]
+        public void PivotTablesOfOneTitleAreExportedEachToItsSheet()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_BIDashBoard (ObjId, BoardName, ClassId, Status) values (7405, 'Regions', 0, 1) on conflict do nothing;" +
+                "insert into ES_BIComponent (CId, TableId, ObjId, Title, Type, ChartType) values (7406, 0, 7405, 'Sales', 3, 2), (7407, 0, 7405, 'Sales', 3, 2), (7408, 0, 7405, '', 3, 2) on conflict do nothing");
+            using (var c = LoggedIn())
+            {
+                var res = c.PostAsync("api/Home/ExportBoard?objId=7405&type=xls", Form("htmlTable7406", PivotRows, "htmlTable7407", PivotRows, "htmlTable7408", PivotRows)).Result;
+                Assert.Equal(3, new NPOI.HSSF.UserModel.HSSFWorkbook(res.Content.ReadAsStreamAsync().Result).NumberOfSheets);
+            }
+        }
+
+        [Fact]
         public void BoardsAreListedUnderTheirFoldersAndOpened()
         {
             site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_TmpClass (ClassId, SuperId, ClassName) values (7201, 0, 'Board room');" +
