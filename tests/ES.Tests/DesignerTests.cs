@@ -160,5 +160,19 @@ namespace ES_Tests
             Assert.Equal(t.RtId, repo.GetOneByRtId(t.RtId).RtId);
             Assert.Null(repo.GetOneByRtId(db.Unique("rt")));
         }
+
+        /// <summary>A data table's own row saved without its fields (ESDBTableRepo.Save, withFlds false) keeps them.</summary>
+        [Fact]
+        public void ATableSavedWithoutItsFieldsKeepsThem()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            db.NewTemplate(db.As(u), ref table);
+            ESDBTableRepo repo = new ESDBTableRepo();
+            repo.Connect(db.As(u), "", "");
+            ESDBTable dt = repo.GetOne(table.DtId, false);
+            Assert.True(repo.Save(ref dt, false), repo.ErrDescription);
+            Assert.Single(repo.GetOne(table.DtId).Fields);
+        }
     }
 }
