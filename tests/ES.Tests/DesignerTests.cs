@@ -174,5 +174,19 @@ namespace ES_Tests
             Assert.True(repo.Save(ref dt, false), repo.ErrDescription);
             Assert.Single(repo.GetOne(table.DtId).Fields);
         }
+
+        /// <summary>A mobile page's chart as the form layout designer saves and replaces one (MbFuncController's
+        /// FormLayoutSave), posted without items: it is saved, read back on its page, and deleted for good.</summary>
+        [Fact]
+        public void AChartWithoutItemsIsSavedOnItsPageAndDeleted()
+        {
+            const int pageId = 41;
+            MbChartRepository repo = new MbChartRepository(db.App);
+            Assert.True(repo.Save(new MbChart { PageId = pageId, Title = "Sales", Type = "bar" }), repo.ErrDescription);
+            MbChart chart = Assert.Single(repo.GetAll(pageId));
+            Assert.Equal(pageId, chart.PageId);
+            Assert.True(repo.Delete(new MbChart { ChartId = chart.ChartId }), repo.ErrDescription);
+            Assert.Empty(new MbChartRepository(db.App).GetAll(pageId));
+        }
     }
 }
