@@ -10,7 +10,7 @@ namespace ES_Tests
     /// <summary>
     /// What the web's user and department management (SysManageController, SysAdminController, MDMDeptController)
     /// does through the core: departments with their added properties, the global departments given to an
-    /// application, registrations audited, and the user list.
+    /// application, registrations audited, the user list, and failed messages sent again.
     /// </summary>
     [Collection("ES database")]
     public class SysManageTests
@@ -144,6 +144,21 @@ namespace ES_Tests
             Assert.Equal(CESEnum_UserRegState.passed, repo.GetOne(a.Id).RegState);
             Assert.Contains(b.Id, Ids(repo.GetUserLists(a.Id, d.Id.ToString(), "")));
             Assert.Equal(new List<int> { a.Id, b.Id }, Ids(repo.GetRsInDepts(d.Id.ToString(), ref ordFlds, ref styFlds)).OrderBy(x => x).ToList());
+        }
+
+        /// <summary>A failed message sent again from the message list (SysManageController's SendAgain) is queued
+        /// anew for its recipient's login.</summary>
+        [Fact]
+        public void AFailedMessageSentAgainIsQueuedForItsRecipient()
+        {
+            string login = db.Unique("u");
+            EsDatabase.Exec(db.Dba("ESSystem"), "insert into ES_ImQ_bak (CreTime, UserId, TaskId, AppId, ImBody, UserName, UserLogin, SendTime, SourceType, SourceId, State, ErrDesc, Target, FromDisp)"
+                + " values (localtimestamp, 1, 0, " + EsDatabase.AppId + ", 'Hello', 'Ann', '" + login + "', localtimestamp, 0, '', 2, 'Refused', 0, 'Admin')");
+            int imId = db.Dba("ESSystem").ExecQuery("select ImId from ES_ImQ_bak where UserLogin = '" + login + "'").get_fieldsInt(0, 0);
+            ESImQ repo = new ESImQ();
+            repo.Connect(db.App);
+            Assert.True(repo.SendAgain(imId.ToString()), repo.ErrDescription);
+            Assert.Equal(1, db.Dba("ESSystem").ExecQuery("select ImBody from ES_ImQ where UserLogin = '" + login + "'").rowCount);
         }
 
         private static List<int> Ids(IESRecordset rs)
