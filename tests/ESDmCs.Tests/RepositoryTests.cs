@@ -106,6 +106,27 @@ namespace ESDmCs.Tests
         }
 
         [Fact]
+        public void FolderGivenRightsOfItsOwnNoLongerTakesThoseAboveIt()
+        {
+            ESUser manager = db.NewUser("pw"), reader = db.NewUser("pw");
+            CESTypeConnState st = db.As(manager);
+            ESDmFolder docs = NewFolder(st, "Docs", NewRepository(st).FolderId);
+            ESDmFolder own = NewFolder(st, "Own", docs.FolderId);
+            ESDmFolderRepo folders = new ESDmFolderRepo(st);
+            ESDmAuths auths = new ESDmAuths();
+            auths.Add(new ESDmAuth { FolderId = docs.FolderId, UserOrRole = 1, UserId = reader.Id, R = true });
+            Assert.True(folders.SaveAuth(docs.FolderId, auths), folders.ErrDescription);
+            ESDmAuths ownAuths = new ESDmAuths();
+            ownAuths.Add(new ESDmAuth { FolderId = own.FolderId, UserOrRole = 1, UserId = reader.Id, SaveAs = true });
+            Assert.True(folders.SaveAuth(own.FolderId, ownAuths), folders.ErrDescription);
+
+            ESDmFolderUseAuth useAuth = null;
+            ESDmFolderRepo asReader = new ESDmFolderRepo(db.As(reader));
+            Assert.True(asReader.GetUseAuth(ref useAuth, reader.Id, own.FolderId), asReader.ErrDescription);
+            Assert.True(useAuth.saveAs && !useAuth.r);
+        }
+
+        [Fact]
         public void FolderIsDeletedWithItsDocumentsOnlyWhenNoneIsCheckedOut()
         {
             CESTypeConnState st = db.As(User());
