@@ -127,6 +127,21 @@ namespace ESDmCs.Tests
         }
 
         [Fact]
+        public void RepositorySizeCountsTwoThousandGigabytesAndMore()
+        {
+            CESTypeConnState st = db.As(User());
+            ESDm repo = NewRepository(st);
+            ESDmDoc doc = DocumentTests.NewDoc(new ESDmDocRepo(st), repo, repo.FolderId, DocumentTests.Work(db, "ESDmCs.Tests.size"), "big.bin", "b");
+            EsDatabase.Exec(db.Dba(), "update ES_DMDOC set SIZE_G = 2048, SIZE_M = 0, SIZE_B = 0 where DOC_ID = " + doc.DocId);
+            ESDmRepository repos = new ESDmRepository(st);
+            long total = 0;
+            int n = 0;
+            string size = "";
+            Assert.True(repos.GetFilesInfo(repo.RepositoryId, ref total, ref n, ref size), repos.ErrDescription);
+            Assert.Equal(2048L * 1024 * 1024, total);
+        }
+
+        [Fact]
         public void FolderIsDeletedWithItsDocumentsOnlyWhenNoneIsCheckedOut()
         {
             CESTypeConnState st = db.As(User());
