@@ -127,6 +127,22 @@ namespace ESDmCs.Tests
         }
 
         [Fact]
+        public void ManagersStayWhenSavingThemFails()
+        {
+            ESUser manager = db.NewUser("pw");
+            CESTypeConnState st = db.As(manager);
+            ESDm repo = NewRepository(st);
+            ESDmRepository repos = new ESDmRepository(st);
+            Assert.False(repos.SaveManager(repo.RepositoryId, manager.Id + ",x"));
+            ESDm saved = repos.GetOne(repo.RepositoryId);
+            saved.Name = db.Unique("Renamed");
+            Assert.True(repos.Save(saved), repos.ErrDescription);
+            string ids = "", names = "";
+            Assert.True(new ESDmRepository(st).GetManager(repo.RepositoryId, ref ids, ref names));
+            Assert.Equal(manager.Id.ToString(), ids);
+        }
+
+        [Fact]
         public void RepositorySizeCountsTwoThousandGigabytesAndMore()
         {
             CESTypeConnState st = db.As(User());
