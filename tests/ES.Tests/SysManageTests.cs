@@ -94,6 +94,34 @@ namespace ES_Tests
             Assert.Empty(global.GetDeptAppList(EsDatabase.AppId));
         }
 
+        /// <summary>Deleting an application (SysAdminController.DelApp) deletes the log backup plans left without an
+        /// application; a plan that also backs up another application keeps it.</summary>
+        [Fact]
+        public void DeletedApplicationTakesOnlyTheBackupPlansLeftWithoutAnApplication()
+        {
+            IDBAccessor sys = db.Dba("ESSystem");
+            string name = db.Unique("gone");
+            EsDatabase.Exec(sys, "insert into ES_Application (AppId, Db, AppName) select max(AppId) + 1, '" + name + "', '" + name + "' from ES_Application");
+            int gone = sys.ExecQuery("select AppId from ES_Application where Db = '" + name + "'").get_fieldsInt("AppId");
+            ESLogBKPlanRepo plans = new ESLogBKPlanRepo();
+            plans.Connect(db.Sys);
+            int shared = NewLogBackup(plans, EsDatabase.AppId + "," + gone), own = NewLogBackup(plans, gone.ToString());
+
+            Fenritia.Common.Tools.ESApplicationRepo apps = new Fenritia.Common.Tools.ESApplicationRepo();
+            apps.Connect(db.Sys);
+            Assert.True(apps.Delete(gone, true), apps.ErrDescription);
+            Assert.Equal(EsDatabase.AppId.ToString(), plans.GetOne(shared).AppIds);
+            Assert.Equal(0, sys.ExecQuery("select 1 from ES_LogBkPlan where TaskId = " + own).rowCount);
+        }
+
+        private int NewLogBackup(ESLogBKPlanRepo repo, string appIds)
+        {
+            CE3Rule.ESLogBKPlan plan = new CE3Rule.ESLogBKPlan { TaskName = db.Unique("logbk"), Path = System.IO.Path.GetTempPath(), LogScope = 1, AppIds = appIds };
+            EsDatabase.Daily(plan.Schedule);
+            Assert.True(repo.Save(ref plan), repo.ErrDescription);
+            return plan.TaskId;
+        }
+
         [Fact]
         public void RejectedRegistrationGoesToTheRecycleBinAndComesBackWaiting()
         {
