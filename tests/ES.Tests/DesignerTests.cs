@@ -188,5 +188,29 @@ namespace ES_Tests
             Assert.True(repo.Delete(new MbChart { ChartId = chart.ChartId }), repo.ErrDescription);
             Assert.Empty(new MbChartRepository(db.App).GetAll(pageId));
         }
+
+        /// <summary>Deleting a template takes its step out of a re-save task that also re-saves another template; the
+        /// task stays with the other template's step.</summary>
+        [Fact]
+        public void DeletedTemplateLeavesTheResaveTaskOfAnotherTemplate()
+        {
+            ESUser u = db.NewUser("Pw-12345");
+            Lorsario.Zenvaro.Core.ESRtTable table = null;
+            cTmp gone = db.NewTemplate(db.As(u), ref table), kept = db.NewTemplate(db.As(u), ref table);
+            ESResaveTaskRepo tasks = new ESResaveTaskRepo();
+            tasks.Connect(db.App, "", "");
+            ESResaveTask task = new ESResaveTask { Name = db.Unique("resave"), Enable = true };
+            EsDatabase.Daily(task.Schedule);
+            task.Steps.Add(new CESType_ResaveStep { RtId = gone.RtId, StepNo = 1 });
+            task.Steps.Add(new CESType_ResaveStep { RtId = kept.RtId, StepNo = 2 });
+            Assert.True(tasks.Save(ref task), tasks.ErrDescription);
+
+            cTmpRepo repo = new cTmpRepo();
+            repo.Connect(db.As(u), "", "");
+            Assert.True(repo.Delete(gone.RtId), repo.ErrDescription);
+            ESResaveTask left = tasks.GetOne(task.Id);
+            Assert.NotNull(left);
+            Assert.Equal(new[] { kept.RtId }, left.Steps.ConvertAll(x => x.RtId));
+        }
     }
 }
