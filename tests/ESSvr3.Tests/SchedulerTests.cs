@@ -236,6 +236,16 @@ namespace ESSvr3_Tests
             Assert.Equal(0, runner.LoadTask(true));
         }
 
+        /// <summary>A monthly task on day 31 runs next on the 31st of a long month, and on the last day of a short one.</summary>
+        [Fact]
+        public void AMonthlyTaskOnThe31stRunsOnItsDayOrTheMonthsEnd()
+        {
+            ESSchedule sche = new ESSchedule { Cycle = CESEnum_TimeUnit.tuMonth, CycleNum = 1, MonthDay = 31, TimesOneDay = 1, Interval = 1 };
+            sche.StartTime = new DateTime(2025, 1, 1, 8, 30, 0);
+            Assert.Equal(new DateTime(2025, 5, 31, 8, 30, 0), sche.GetNextTime(new DateTime(2025, 4, 30, 9, 0, 0)));
+            Assert.Equal(new DateTime(2025, 2, 28, 8, 30, 0), sche.GetNextTime(new DateTime(2025, 1, 31, 9, 0, 0)));
+        }
+
         [Fact]
         public void BehindTheLicenceTheLdapSyncTaskImportsTheDirectoryUsers()
         {
