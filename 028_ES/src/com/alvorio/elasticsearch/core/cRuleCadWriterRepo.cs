@@ -287,8 +287,8 @@ namespace com.alvorio.elasticsearch.core
         }
 
         /// <summary>
-        /// Returns false when the commit fails or an exception is thrown. The filter is set before
-        /// the transaction begins.
+        /// Returns false when the delete or the commit fails or an exception is thrown. The filter
+        /// is set before the transaction begins.
         /// </summary>
         public bool Delete(string ruleId)
         {
@@ -298,7 +298,10 @@ namespace com.alvorio.elasticsearch.core
                 ClearValuesAndFilter();
                 this.MainTable.SetFilter("RuleId", ruleId, "=");
                 BeginTrans(ref trans);
-                Delete(true, false, true);
+                if (!Delete(true, false, true))
+                {
+                    return false;
+                }
                 LogAction(35617, GetErrMsg(35618, ruleId), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "", "", "");
                 bool b = CommitTrans(ref trans);
                 return b;
