@@ -142,7 +142,7 @@ namespace com.alvorio.elasticsearch.core
                     string sql_ = "select " + s1;
                     if (tables.Count > 0) sql_ += " from " + Set2String_(tables, ",", true);
                     if (joins.Count > 0) sql_ += " where " + Set2String_(joins, " and ");
-                    if (filters.Count > 0) sql_ += " having " + Set2String_(filters, ",");
+                    if (filters.Count > 0) sql_ += (joins.Count > 0 ? " and " : " where ") + Set2String_(filters, " and ");
                     sql = sql_;
 
                     string sMainTable1 = ""; //记录对象的表名 rh
@@ -160,7 +160,7 @@ namespace com.alvorio.elasticsearch.core
                     string sql1 = "select " + s1;
                     if (tables.Count > 0) sql1 += " from " + Set2String_(tables, ",", true);
                     if (joins.Count > 0) sql1 += " where " + Set2String_(joins, " and ");
-                    if (filters.Count > 0) sql1 += " having " + Set2String_(filters, ",");
+                    if (filters.Count > 0) sql1 += (joins.Count > 0 ? " and " : " where ") + Set2String_(filters, " and ");
                     baksql = sql1;
                 }
             }
