@@ -109,8 +109,8 @@ public class ESSmtpClient
         this.Stream = this.Connection.Connect(this.Host, this.Port);
         this.Stream.Write("EHLO d820");
         string msg = this.Stream.Read();
-        // The check only looks for "250" anywhere in the reply and reads a single buffer of up to
-        // 1024 bytes, so a long multi-line EHLO reply may be split across reads.
+        // The check only looks for "250" anywhere in the reply, which Read returns whole, however
+        // many lines it has.
         if (msg.IndexOf("250") == -1)
         {
             throw new Exception(msg);
@@ -198,13 +198,10 @@ public class ESSmtpClient
             msg = string.Format("From: =?utf-8?B?{0}?=<{1}>", this.ToBase64(mailMessage.NickName),
                 mailMessage.From);
             this.Stream.Write(msg);
-            // Each recipient gets its own To header line, in the same order and split as the RCPT
-            // commands above.
-            foreach (var recipient in recipientArrary)
-            {
-                msg = string.Format("To: <{0}>", recipient);
-                this.Stream.Write(msg);
-            }
+            // All recipients go in one To header, folded one per line, in the same order and split
+            // as the RCPT commands above.
+            msg = string.Format("To: {0}", string.Join(",\r\n ", recipientArrary.Select(r => "<" + r + ">").ToArray()));
+            this.Stream.Write(msg);
             msg = string.Format("Subject:=?utf-8?B?{0}?=", this.ToBase64(mailMessage.Subject));
             this.Stream.Write(msg);
 
@@ -220,7 +217,7 @@ public class ESSmtpClient
             // tick share a Message-Id.
             msg = string.Format("Message-Id: " + DateTime.Now.ToFileTime() + "@security.com");
             this.Stream.Write(msg);
-            msg = string.Format("Content-Transfer-Encoding:base64");
+            msg = string.Format("Content-Transfer-Encoding:7bit");
             this.Stream.Write(msg);
             msg = string.Format("X-Mailer:ES Mail Sender");
             this.Stream.Write(msg);
@@ -253,9 +250,9 @@ public class ESSmtpClient
             this.Stream.Write(msg);
             msg = "";
             this.Stream.Write(msg);
-            // Body is encoded as one Base64 line with no line breaks. Write splits it into 75-byte
-            // chunks on the wire only, not into separate lines.
-            msg = this.ToBase64(mailMessage.Body);
+            // Body is encoded as Base64 in 76-character lines joined by CRLF. Write sends it in
+            // 75-byte chunks on the wire.
+            msg = Convert.ToBase64String(Encoding.UTF8.GetBytes(mailMessage.Body.ToCharArray()), Base64FormattingOptions.InsertLineBreaks);
             this.Stream.Write(msg);
             msg = "";
 
@@ -330,7 +327,7 @@ public class ESSmtpClient
     {
         try
         {
-            // str is not checked, so a null Subject or Body throws a NullReferenceException here.
+            // str is not checked, so a null Subject throws a NullReferenceException here.
             byte[] bytes = Encoding.UTF8.GetBytes(str.ToCharArray());
             str = Convert.ToBase64String(bytes);
         }
@@ -349,11 +346,10 @@ public class SmtpUnSafeConnection : ISmtpConnection
         SocketUtils socketUtils = new SocketUtils();
         Socket socket = socketUtils.Connect(host, port);
         NetworkStream ns = new NetworkStream(socket, true);
-        byte[] buf = new byte[1024];
-        // The server greeting (220) is read and discarded so that the next Read returns the EHLO
-        // reply. A greeting split across packets would leave data for that Read.
-        ns.Read(buf, 0, buf.Length);
         var stream = new SmtpStream(ns, socket);
+        // The server greeting (220) is read whole and discarded so that the next Read returns the
+        // EHLO reply.
+        stream.Read();
         return stream;
     }
 }
@@ -375,14 +371,16 @@ public class SmtpSslConnection : ISmtpConnection
             _serverValidationCallback = ServerValidationCallBack;
         }
         SslStream sslStream = new SslStream(internalStream, leaveInnerStreamOpen, _serverValidationCallback);
-        byte[] buf;
+        SmtpStream stream = new SmtpStream(sslStream, socket);
         try
         {
-            sslStream.AuthenticateAsClient(host, null, System.Security.Authentication.SslProtocols.Default, false);
-            buf = new byte[1024];
+            sslStream.AuthenticateAsClient(host, null,
+                System.Security.Authentication.SslProtocols.Tls |
+                System.Security.Authentication.SslProtocols.Tls11 |
+                System.Security.Authentication.SslProtocols.Tls12, false);
             // With implicit TLS the greeting comes only after the handshake, so it is read here
             // over the encrypted stream.
-            sslStream.Read(buf, 0, buf.Length);
+            stream.Read();
         }
         catch (Exception ex)
         {
@@ -391,7 +389,6 @@ public class SmtpSslConnection : ISmtpConnection
             throw ex;
         }
 
-        SmtpStream stream = new SmtpStream(sslStream, socket);
         return stream;
     }
 
@@ -461,7 +458,7 @@ public class SmtpStartTlsConnection : ISmtpConnection
             sslStream.AuthenticateAsClient(param, null,
                 System.Security.Authentication.SslProtocols.Tls11 |
                 System.Security.Authentication.SslProtocols.Tls12 |
-                System.Security.Authentication.SslProtocols.Default, false);                
+                System.Security.Authentication.SslProtocols.Tls, false);
             // The SmtpStream keeps the same socket, and from here on all reads and writes go
             // through TLS.
             stream.Stream = sslStream;
@@ -542,16 +539,35 @@ public class SmtpStream
     public string Read()
     {
         byte[] buf = new byte[1024];
-        // A single Read of at most 1024 bytes. It returns "" when the peer has closed, and then
-        // every code check fails and throws.
+        // Reads go on until the last reply line is complete. It returns "" when the peer has
+        // closed first, and then every code check fails and throws.
+        MemoryStream readStream = new MemoryStream();
         int readLength = this.Stream.Read(buf, 0, buf.Length);
         string msg = "";
-        if (readLength > 0)
+        while (readLength > 0)
         {
+            readStream.Write(buf, 0, readLength);
             // Replies are decoded as UTF-8, while Write encodes with the ANSI code page.
-            msg = Encoding.UTF8.GetString(buf, 0, readLength);
+            msg = Encoding.UTF8.GetString(readStream.ToArray());
+            if (IsReplyComplete(msg))
+            {
+                break;
+            }
+            readLength = this.Stream.Read(buf, 0, buf.Length);
         }
+        readStream.Close();
         return msg;
+    }
+
+    private static bool IsReplyComplete(string msg)
+    {
+        if (!msg.EndsWith("\n"))
+        {
+            return false;
+        }
+        string[] lines = msg.TrimEnd('\r', '\n').Split('\n');
+        string last = lines[lines.Length - 1];
+        return last.Length < 4 || last[3] != '-';
     }
     public void Dispose()
     {
@@ -1049,14 +1065,18 @@ public class ESOAuthTokenRepo : BOSet
                 SetErr(MainTable.ErrInfo);
                 return false;
             }
-            // On failure paths this method does not end the transaction it may have begun, unlike
-            // Delete and SweepExpiredTokens, which call EndTrans in finally.
+            // On failure paths the transaction it may have begun is ended by EndTrans in finally,
+            // as in Delete and SweepExpiredTokens.
             return CommitTrans(ref localTrans);
         }
         catch (Exception ex)
         {
             SetErr("Error in ESOAuthTokenrRepo.Save:" + ex.Message, CESEnum_ErrType.Customed);
             return false;
+        }
+        finally
+        {
+            EndTrans(localTrans);
         }
     }
 
