@@ -470,8 +470,9 @@ namespace ns_ESCore
 			try
 			{
                 this.ClearValuesAndFilter();
-				// This uses the connection opened by Connect, not a per-call database as
-				// CheckDBExists does.
+				// This always reads ESSystem, since CheckDBExists may have left the table on
+				// another database.
+				this.MainTable.Connect(this.st,"ESSystem","","");
 				this.MainTable.SetFilter("Name","ESSystem_data","=",null,false);
 				
 				bool getOk = this.MainTable.GetOne("",false);
