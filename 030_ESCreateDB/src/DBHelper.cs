@@ -2490,7 +2490,7 @@ public static class DBHelper
                 // Sybase defaults to port 5000, and an empty uid falls back to sa with an empty
                 // password.
                 port = port == 0 ? 5000 : port;
-                string provstr = "Provider=Sybase.ASEOLEDBProvider;";
+                string provstr = string.Format("Provider=Sybase.ASEOLEDBProvider;Srvr={0},{1};", dataSrc, port);
                 if (!string.IsNullOrEmpty(uid))
                     provstr += string.Format("User ID={0};pwd={1};", uid, pwd);
                 else

@@ -3015,7 +3015,8 @@ namespace ES_Pub_Functions
                     dba.ExecSql(ref sql, cols);
                     break;
                 case DBMSTypes.dtmsSybase:
-                    string provstr1 = "Provider=Sybase.ASEOLEDBProvider;";
+                    port = port == 0 ? 5000 : port;
+                    string provstr1 = string.Format("Provider=Sybase.ASEOLEDBProvider;Srvr={0},{1};", dataSrc, port);
                     if (!string.IsNullOrEmpty(uid))
                     {
                         provstr1 += string.Format("User ID={0};pwd={1};", uid, pwd);
