@@ -960,10 +960,9 @@ namespace ESCreateDB
                         {
                             if (checkUnique)
                             {
-                                // The uniqueness check always reads record 0, because a filter
-                                // query may have produced the collection. A failed record is
-                                // skipped, and the result becomes false.
-                                if (!CheckUnique(0))		//检查第一个记录(因为collection可能是filter查询出来的,所以要取第0条)
+                                // The uniqueness check reads each record in turn. A failed record
+                                // is skipped, and the result becomes false.
+                                if (!CheckUnique(i))		//检查当前记录
                                 {
                                     ret = false;
                                     continue;
@@ -1022,7 +1021,7 @@ namespace ESCreateDB
             try
             {
                 if (checkUnique)
-                    if (!CheckUnique(0))
+                    if (!CheckUnique(index))
                         return false;
                 cESParams cols = new cESParams();
                 cESParams blobCols = new cESParams();
@@ -1292,7 +1291,8 @@ namespace ESCreateDB
                 where = GetWherePartByFilter(ref wheres);
 
                 EnumFldPrefix fldPrefix = EnumFldPrefix.none;
-                string fldTmp = FldNames(fldPrefix, asAlias, useFldExpr, false, false, select, true, false, false, true, false, true);
+                string fldTmp = (select == "" || Array.TrueForAll(select.ToLower().Split(cstSplitChar), n => m_hFlds.ContainsKey(n))) ?
+                    FldNames(fldPrefix, asAlias, useFldExpr, false, false, select, true, false, false, true, false, true) : select;
 
                 string sql = SqlHelper.MakeSql(fldTmp, ViewSpec, where, orderBy, false, distinct, topN, 0, m_oDba.DBMSType);
                 if (commitQueryOrNot)
@@ -1758,7 +1758,8 @@ namespace ESCreateDB
         {
             if (!(f.DataType == ESDataTypes.ESBlobType))
                 return;
-            string value = f.Source(index).ToString();
+            object src = f.Source(index) ?? f.Value(index);
+            string value = (src == null) ? "" : src.ToString();
             _SetBlobCol(ref blobCols, ref hasNotNullBlob,f.FldName, value, f.BlobIsFile,f.IsNull(index));
         }
 
@@ -2337,7 +2338,7 @@ namespace ESCreateDB
                         break;
                     default:
                         wheres1 = strTmp + f.Filter.op + "?";
-                        _SetCol(ref wheres, f1, f.Filter.val1, f.DataType, false, f.Filter.op);
+                        _SetCol(ref wheres, f1, f.Filter.val1, f.DataType, false, f.Filter.op, f.Filter.plainText);
                         for (int i = 0; i < f.Filter.vals.Count; i++)
                         {
                             wheres1 += " or " + strTmp + f.Filter.op + "?";
