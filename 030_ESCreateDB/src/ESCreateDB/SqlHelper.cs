@@ -217,7 +217,7 @@ namespace  ESCreateDB
                         if (bottomGetPage)
                         {
                             n = rowCount - (pageNo - 1) * pageSize;
-                            if (n < 0)
+                            if (n <= 0)
                             {
                                 n = 1;
                                 if (!string.IsNullOrEmpty(wherePart))
@@ -383,13 +383,13 @@ namespace  ESCreateDB
                 }
                 else
                 {
-                    if (dba.DBMSType == CLDBCommon.DBMSTypes.dbmsMSSql && dbVer >= 611)
+                    if (dba.DBMSType == CLDBCommon.DBMSTypes.dbmsMSSql && dbVer >= 611 && !string.IsNullOrWhiteSpace(orderPart))
                     {
                         sql = MakeSql(selectPart, fromPart, wherePart, null, false, hasDistinct, 0, 0, CLDBCommon.DBMSTypes.dbmsMSSql);
                         sb.Remove(0, sb.Length);
                         if (dbVer < 706)
                         {
-                            sb.Append("SELECT * FROM  (SELECT *,ROW_NUMBER() OVER (ORDER BY " + orderPart + " ) _rowNum FROM  (");
+                            sb.Append("SELECT * FROM  (SELECT *,ROW_NUMBER() OVER (ORDER BY " + orderPart.Replace("dt.", "") + " ) _rowNum FROM  (");
                             sb.Append(sql);
                             sb.Append(@") tbl_hasrownum_  ) tmp_tbl_select WHERE tmp_tbl_select._rowNum > " + ((pageNo - 1) * pageSize).ToString() +
                                " AND tmp_tbl_select._rowNum <= " + (pageSize * pageNo).ToString());
@@ -1249,7 +1249,7 @@ namespace  ESCreateDB
                     k = k + 1;
                     pname = $"<@COND_{ k }>";
                     col = $"({fName} < {pname})";
-                    DBHelper.SetCol(ref arrW, pname, fromTime, CLDBCommon.ESDataTypes.esDate, op: "<");
+                    DBHelper.SetCol(ref arrW, pname, toTime, CLDBCommon.ESDataTypes.esDate, op: "<");
                     return;
                 case "<":
                     k = k + 1;
