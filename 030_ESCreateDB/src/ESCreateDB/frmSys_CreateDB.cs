@@ -461,9 +461,17 @@ namespace ESCreateDB
         /// <param name="e">The <see cref="System.EventArgs"/> instance containing the event data.</param>
         private void btnExit_Click(object sender, EventArgs e)
         {
-            // Databases created in this run are dropped before leaving. A failed drop throws out
-            // of this handler, and the form is then not closed.
-            DropCreatedDbs();
+            // Databases created in this run are dropped before leaving. A failed drop is
+            // reported, and the form is then not closed.
+            try
+            {
+                DropCreatedDbs();
+            }
+            catch (Exception ex)
+            {
+                ErrorControl.EchoError(this, -1, ex.Message, this.Text);
+                return;
+            }
             WriteLog(StringLookup.rOB5xc19N7(33588));
             this.Close();
         }
@@ -1139,7 +1147,10 @@ namespace ESCreateDB
                 for (int j = 0; j < aryDbs.Length; j++)
                 {
                     ShowMessage(ResourceControl.GetErrMsg(ResourceControl.LoadResString(39412, @"EsBase.InstanceNameTooShort"), aryDbs[j]));
-                    mDBObj.BackupDB(aryDbs[j], extractDir + "\\" + aryDbs[j] + ".bak");
+                    if (!mDBObj.BackupDB(aryDbs[j], extractDir + "\\" + aryDbs[j] + ".bak"))
+                    {
+                        throw new Exception(mDBObj.ErrDescription);
+                    }
 
                     WriteSqlLog(@"/*--------" + @"BackUp " + aryDbs[j] + @" to " + extractDir + "\\" + aryDbs[j] + @".bak" + @"-----------*/");
                 }
@@ -1242,14 +1253,14 @@ namespace ESCreateDB
         {
             serverName = cmbDBInstance.Text;
 
-            // A selected entry maps to mDbs by index. The default Express instance is used as the
-            // service name as it is, and other instances get a prefix.
+            // A selected entry maps to mDbs by index. The default Express instance maps to its
+            // fixed service name, and other instances get a prefix.
             int n = cmbDBInstance.SelectedIndex;
             if (n >= 0)
             {
                 if (mDbs[n] == @".\SQLExpress")
                 {
-                    serviceName = mDbs[n];
+                    serviceName = @"MSSQL$SQLEXPRESS";
                 }
                 else
                 {
