@@ -72,8 +72,12 @@ namespace ESCreateDB
                 p.StartInfo.Arguments = arguments;
                 p.StartInfo.UseShellExecute = false;
                 p.StartInfo.RedirectStandardInput = true;
+                p.StartInfo.RedirectStandardOutput = true;
                 p.StartInfo.CreateNoWindow = hide;
+                var output = new System.Text.StringBuilder();
+                p.OutputDataReceived += (s, e) => { if (e.Data != null) lock (output) output.AppendLine(e.Data); };
                 p.Start();
+                p.BeginOutputReadLine();
                 for (int i = 0; i < 50000; i++)
                 {
                     if (!p.HasExited)
@@ -85,7 +89,9 @@ namespace ESCreateDB
                         break;
                 }
 
-                result = p.StandardOutput.ReadToEnd();
+                if (p.HasExited)
+                    p.WaitForExit();
+                lock (output) result = output.ToString();
 
                 p.Close();
                 p.Dispose();
