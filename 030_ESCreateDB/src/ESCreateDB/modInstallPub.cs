@@ -48,8 +48,9 @@ namespace ESCreateDB
                 string LineString = o_StreamInput.ReadLine();
                 o_StreamInput.Close();
 
-                // Only the last character is parsed, so the result is a single digit from 0 to 9.
-                string l_str = LineString.Substring(LineString.Length - 1);
+                // The trailing token after the last separator is parsed as the length.
+                string l_trim = LineString.Trim();
+                string l_str = l_trim.Substring(l_trim.LastIndexOfAny(new char[] { ' ', '\t', ':' }) + 1);
                 return long.Parse(l_str);
 
             }
