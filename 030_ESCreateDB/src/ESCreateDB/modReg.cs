@@ -129,9 +129,8 @@ namespace ESCreateDB
         }
 
         /// <summary>
-        /// Reads a value through the 64-bit registry view. The returned string is always 1024
-        /// characters long, and unused positions stay as '\0' characters that callers receive as
-        /// part of it.
+        /// Reads a value through the 64-bit registry view. The returned string ends before the
+        /// first '\0' character, so it is empty when nothing was read.
         /// </summary>
         public static string Get64BitRegistryKey(string parentKeyName, string subKeyName, string keyName)
         {//in 64 bit os, regedit is redirected, word6432node 
@@ -163,7 +162,7 @@ namespace ESCreateDB
                 // Revert runs even when disabling failed, in which case ptr is still IntPtr.Zero.
                 Wow64RevertWow64FsRedirection(ptr);
 
-                return new string(lpData);
+                return new string(lpData).Split('\0')[0];
             }
             catch (Exception e)
             {
@@ -195,8 +194,7 @@ namespace ESCreateDB
         public static string GetRegKeyValue(string KeyName, string valueName)
         {
             // A missing key returns an empty string. A missing value falls back to the 64-bit view
-            // read, which keeps its '\0' padding, and any exception from that read also returns an
-            // empty string.
+            // read, and any exception from that read also returns an empty string.
             Microsoft.Win32.RegistryKey reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(KeyName, false);
             if (reg == null)
                 return "";
