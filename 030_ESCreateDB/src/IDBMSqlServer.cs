@@ -530,16 +530,17 @@ public class IDBMSqlServer:IDBM20 {
         pr.SetText(1, "dataSrc", dataSrc);
         dba.ExecSql(ref sql, pr);
       }
-      // Parameter 0 is set again but keeps its value. For Access, the uid and pwd parameters stay
-      // bound while the SQL has only one placeholder.
+      // The parameters are rebuilt so the remote login is mapped to uid and pwd.
       if (!string.IsNullOrEmpty(uid)) {
-        sql = "sp_addlinkedsrvlogin @rmtsrvname = ?, @useself = 'False', @locallogin = NULL";
+        sql = "sp_addlinkedsrvlogin @rmtsrvname = ?, @useself = 'False', @locallogin = NULL, @rmtuser = ?, @rmtpassword = ?";
+        pr.Clear();
         pr.SetText(0, "name", name);
-        if (dbmsType == DBMSTypes.Access) {
-          pr.SetText(1, "uid", uid);
-          pr.SetText(2, "pwd", pwd);
+        pr.SetText(1, "uid", uid);
+        pr.SetText(2, "pwd", pwd);
+        if (!m_oDba.ExecSql(ref sql, pr)) {
+          SetErr(m_oDba.errDescription, CESEnum_ErrType.Customed);
+          return false;
         }
-        m_oDba.ExecSql(ref sql, pr);
       }
       m_oDba.CommitTrans();
       return true;
