@@ -396,15 +396,20 @@ namespace ObmeNix.Controllers
             ImportUser oUser = (ImportUser)HttpContext.Session["impUser"];
             int[] deptid = { 1 };
 
-            // The indexer throws if userId was never mapped by Preparation, for example when its
-            // department failed to create.
-            deptid = oUser.DingNewUserDeptIdList[userId];
+            if (!oUser.DingNewUserDeptIdList.TryGetValue(userId, out deptid))
+            {
+                return Json(new { esid = userId, dingid = "", errinfo = "未找到该用户对应的钉钉部门" }, JsonRequestBehavior.AllowGet);
+            }
 
             string err = "";
             CESTypeConnState oConnState = CurrentConnState();
             IDingHelper oDingHelper = Models.StateManager.GetDingHelper(oConnState.db, ref err);
             DingUser ding_user = new DingUser();
             ding_user = ToDingUser(oUser.SelectedESUsers[userId], deptid);
+            if (oDingHelper == null)
+            {
+                return Json(new { esid = userId, dingid = ding_user.name, errinfo = err }, JsonRequestBehavior.AllowGet);
+            }
 
             object oResult = new { esid = "", dingid = "", errinfo = "" };
             // Each call imports one person and always returns esid, dingid and errinfo, so the
