@@ -156,7 +156,7 @@ namespace ObmeNix.Controllers
         private string _OAuthUrl()
         {
             string url = string.Format("https://login.dingtalk.com/oauth2/auth?redirect_uri={1}&response_type=code&client_id={0}&scope=openid&state={2}",
-                StateManager.AllDingApps.FirstItem().CorpId, HttpContext.Request.Url.ToString(), Pubfunc.RandomString(10));
+                StateManager.AllDingApps.FirstItem().CorpId, HttpUtility.UrlEncode(HttpContext.Request.Url.ToString()), Pubfunc.RandomString(10));
             return url;
         }
         #endregion
