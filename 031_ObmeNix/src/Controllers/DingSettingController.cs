@@ -134,8 +134,8 @@ namespace ObmeNix.Controllers
                 case 1:
                     //build/update the session's dingapp.
                     sApp.CorpId = x.CorpId;
-                    sApp.AppId = x.AppId == 0 ? ctx.loginInfo.appId : x.AppId;
-                    sApp.Db = string.IsNullOrEmpty(x.Db) ? ctx.db : x.Db;
+                    sApp.AppId = ctx.loginInfo.appId;
+                    sApp.Db = ctx.db;
                     sApp.Secret = x.Secret;
                     sApp.AppKey = x.AppKey;
                     break;
@@ -199,7 +199,7 @@ namespace ObmeNix.Controllers
         public ActionResult SetApp(Int32 id)
         {
             DingApp thisApp = null;
-            if (StateManager.AllDingApps.ContainsKey(id))
+            if (StateManager.DingAppsInApp(CurrentConnState().loginInfo.appId).ContainsKey(id))
             {
                 thisApp = StateManager.AllDingApps[id];
                 ViewBag.Host = StateManager.ServerInfo.Host;
@@ -220,7 +220,7 @@ namespace ObmeNix.Controllers
         public ActionResult DelApp(DingApp x)
         {
             bool result = false;
-            if (StateManager.AllDingApps.ContainsKey(x.AgentId))
+            if (StateManager.DingAppsInApp(CurrentConnState().loginInfo.appId).ContainsKey(x.AgentId))
             {
                 result = StateManager.AllDingApps[x.AgentId].Delete();
                 if (result)
@@ -243,7 +243,7 @@ namespace ObmeNix.Controllers
                 return View("SetApp", x);
             }
 
-            if (StateManager.AllDingApps.ContainsKey(x.AgentId))
+            if (StateManager.DingAppsInApp(CurrentConnState().loginInfo.appId).ContainsKey(x.AgentId))
             {
                 var dingApp = StateManager.AllDingApps[x.AgentId];
                 dingApp.DingAppName = x.DingAppName;
