@@ -380,7 +380,10 @@ namespace ObmeNix.Controllers
         {
             ImportUser oImpUser = (ImportUser)HttpContext.Session["ImportUser"];
             int deptId = 0;//根据所在主部门id并取
-            deptId = oImpUser.NewUserDeptIdList[userId];//取出所在的部门
+            if (!oImpUser.NewUserDeptIdList.TryGetValue(userId, out deptId))//取出所在的部门
+            {
+                return Json(new { userId = userId, name = "", desc = "未找到该用户对应的微信部门" }, JsonRequestBehavior.AllowGet);
+            }
 
             //串接微信
             string retDesc = ""; //如果创建行军返回一个错误消息，此参数标识该错误消息
@@ -388,6 +391,10 @@ namespace ObmeNix.Controllers
 
             WxUser oWxUser = new WxUser();
             oWxUser = ToWxUser(oImpUser.SelectedESUsers[userId],deptId);//根部部门序列设置所属部门
+            if (wxHelper == null)
+            {
+                return Json(new { userId = userId, name = oWxUser.name, desc = retDesc }, JsonRequestBehavior.AllowGet);
+            }
             JObject o = JObject.FromObject(oWxUser);//也可以更换成微信格式的json在传递
             string jsonUserService = o.ToString();
             // This establishes the anonymous type that both branches reassign. desc carries either
