@@ -110,7 +110,7 @@ namespace ObmeNix.Controllers
 
         private string _FormatWorkItemPrompt_ding(string s, TodoItem wi)
         {
-            s = s.Replace("@r@", wi.RtName).Replace("@t@", wi.TaskName);
+            s = s.Replace("@r@", wi.RtName).Replace("@t@", wi.TaskName).Replace("@d@", "");
             return string.Format("{0}\n\n步骤详解:{1}", s,wi.WiDesc);
         }
 
@@ -122,7 +122,7 @@ namespace ObmeNix.Controllers
         //把wi的描述，截取字数限制以内.
         private string _FormatWorkItemPrompt_Wx(string s, TodoItem wi,int maxLen = 512)
         {
-            s = s.Replace("@r@", wi.RtName).Replace("@t@", wi.TaskName);
+            s = s.Replace("@r@", wi.RtName).Replace("@t@", wi.TaskName).Replace("@d@", "");
             List<string> lines = new List<string>();
             lines.Add(string.Format("{0}\n\n步骤详解:", s));
             int curLen = Utf8Length(lines[0]);
@@ -148,7 +148,7 @@ namespace ObmeNix.Controllers
                             curLen -= Utf8Length(line);
                         }
 
-                        line = line.Substring(separator.IndexOf("<a"), line.Length - separator.Length +  3);
+                        line = line.StartsWith(separator.Substring(0, separator.IndexOf("{0}"))) ? line.Substring(separator.IndexOf("{0}"), line.Length - separator.Length +  3) : line;
                     }
                     else
                     {
