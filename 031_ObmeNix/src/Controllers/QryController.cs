@@ -119,6 +119,8 @@ namespace ObmeNix.Controllers
             MbScenarioRepository mbRepository = new MbScenarioRepository(conn);
             MbScenario mb = mbRepository.GetOne(qryId.ToString(), Enum_ScenarioType.MbQry, 0);
             ESQryData qry = (ESQryData)Session[CURRENT_DS];
+            if (qry == null)
+                return View("Error", m_err);
             qry.GetSubTabData( qryId,  allFlds);
             if (mb.PageList.Where(p => p.Charts.Count > 0).Count() > 0)
             {
