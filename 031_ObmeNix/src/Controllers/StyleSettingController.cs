@@ -158,28 +158,36 @@ namespace ObmeNix.Controllers
                                 builder.Append("'border-top-width':").AppendFormat("'{0}'", value);
                                 break;
                             case 3:
-                                builder.Append("'border-bottom-width':").Append(value);
+                                builder.Append("'border-bottom-width':").AppendFormat("'{0}'", value);
                                 break;
                             case 4:
-                                builder.Append("'border-left-style':").Append(value);
+                                builder.Append("'border-left-style':").AppendFormat("'{0}'", value);
                                 break;
                             case 5:
                                 if (value == "none")
                                 {
-                                    builder.Append("'border-left-style': 'none'");
+                                    builder.Append("'border-right-style': 'none'");
+                                }
+                                else
+                                {
+                                    builder.Append("'border-right-style':").AppendFormat("'{0}'", value);
                                 }
                                 break;
                             case 6:
                                 if (value == "none")
                                 {
-                                    builder.Append("'border-left-style': 'none'");
+                                    builder.Append("'border-top-style': 'none'");
+                                }
+                                else
+                                {
+                                    builder.Append("'border-top-style':").AppendFormat("'{0}'", value);
                                 }
                                 break;
                             case 7:
-                                builder.Append("'border-left-style':").Append(value);
+                                builder.Append("'border-bottom-style':").AppendFormat("'{0}'", value);
                                 break;
                             case 8:
-                                builder.Append("'border-left-style':");
+                                builder.Append("'border-left-color':");
                                 switch (value)
                                 {
                                     case "red":
@@ -192,7 +200,7 @@ namespace ObmeNix.Controllers
                                         builder.Append("'#7F0909'");
                                         break;
                                     default:
-                                        builder.Append(value);
+                                        builder.AppendFormat("'{0}'", value);
                                         break;
 
                                 }
@@ -200,11 +208,11 @@ namespace ObmeNix.Controllers
                             case 9:
                                 if (value == "red")
                                 {
-                                    builder.Append("'border-left-color': '#FA0A1F'");
+                                    builder.Append("'border-right-color': '#FA0A1F'");
                                 }
                                 else
                                 {
-                                    builder.Append("'border-left-color':'");
+                                    builder.Append("'border-right-color':").AppendFormat("'{0}'", value);
                                 }
                                 break;
                         }
@@ -233,8 +241,8 @@ namespace ObmeNix.Controllers
 
             MbThemeRepository themeRepository = new MbThemeRepository(connState);
 
-            MbTheme theme = themeRepository.GetOne(style.ThemeId);
-            ViewBag.Name = theme.Name;
+            MbTheme theme = style == null ? null : themeRepository.GetOne(style.ThemeId);
+            ViewBag.Name = style == null ? null : theme.Name;
             
             Response.AppendCookie(new HttpCookie("set_style_id", style==null ? "":style.ThemeId.ToString()) { Path = "/" });
             HttpContext.Application["STYLE"] = "STYLE" + DateTime.Now.Ticks;
