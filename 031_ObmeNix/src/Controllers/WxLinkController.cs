@@ -192,6 +192,11 @@ namespace ObmeNix.Controllers
         {
             string errMsg = "";
             IWxHelper web = StateManager.GetWxHelper(cstMiniAgentId, ref errMsg);
+            if (web == null)
+            {
+                m_err.SetError(errMsg);
+                return View("~/Views/Common/WxError.cshtml", m_err);
+            }
 
             string uid = web.GetMiniProgramOpenId(code);
 
@@ -207,6 +212,11 @@ namespace ObmeNix.Controllers
 
             //如果除此之外还要支持用户名密码等，则这个还得变
             ESUser u = usRepo.GetOne(uid, CESEnum_UserFilterType.Cm);
+            if (u == null)
+            {
+                m_err.SetError(-1, "没有找到相应的用户。", "", CESEnum_ErrType.Normal);
+                return View("~/Views/Common/WxError.cshtml", m_err);
+            }
 
             CESEnum_LoginErrResult enumErrRet = CESEnum_LoginErrResult.NoError;
             bRet = base.Login(StateManager.ServerInfo.Server,
@@ -239,6 +249,11 @@ namespace ObmeNix.Controllers
         {
             string errMsg = "";
             IWxHelper web = StateManager.GetWxHelper(cstMiniAgentId, ref errMsg);
+            if (web == null)
+            {
+                m_err.SetError(errMsg);
+                return View("~/Views/Common/WxError.cshtml", m_err);
+            }
 
             string uid = web.GetMiniProgramOpenId(code);
 
@@ -254,6 +269,11 @@ namespace ObmeNix.Controllers
 
             //如果除此之外还要支持用户名密码等，则这个还得变
             ESUser u = usRepo.GetOne(uid, CESEnum_UserFilterType.Cm);
+            if (u == null)
+            {
+                m_err.SetError(-1, "没有找到相应的用户。", "", CESEnum_ErrType.Normal);
+                return View("~/Views/Common/WxError.cshtml", m_err);
+            }
 
             CESEnum_LoginErrResult enumErrRet = CESEnum_LoginErrResult.NoError;
             bRet = base.Login(StateManager.ServerInfo.Server,
@@ -346,7 +366,7 @@ namespace ObmeNix.Controllers
         {
             string url = string.Format(
                 "https://open.weixin.qq.com/connect/oauth2/authorize?appid={0}&redirect_uri={1}&response_type=code&scope=snsapi_base&state={2}#wechat_redirect",
-                StateManager.AllWxApps.FirstItem().CorpId, HttpContext.Request.Url.ToString(), Pubfunc.RandomString(10));
+                StateManager.AllWxApps.FirstItem().CorpId, HttpUtility.UrlEncode(HttpContext.Request.Url.ToString()), Pubfunc.RandomString(10));
             StateManager.log.log(url);
             return url;
         }
