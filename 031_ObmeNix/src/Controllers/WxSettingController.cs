@@ -129,8 +129,8 @@ namespace ObmeNix.Controllers
             {
                 case 1: //基本信息
                     item.CorpId = x.CorpId;
-                    item.AppId =x.AppId == 0 ? state.loginInfo.appId : x.AppId;
-                    item.Db = string.IsNullOrEmpty(x.Db) ? state.db : x.Db;
+                    item.AppId = state.loginInfo.appId;
+                    item.Db = state.db;
                     item.Secret = x.Secret;
                     item.AdminSecret = x.AdminSecret;
                     break;
@@ -191,7 +191,7 @@ namespace ObmeNix.Controllers
         public ActionResult SetApp(int id)
         {
             WxApp x = null;
-            if (StateManager.AllWxApps.ContainsKey(id))
+            if (StateManager.WxAppsInApp(CurrentConnState().loginInfo.appId).ContainsKey(id))
             {
                 x = StateManager.AllWxApps[id];
                 st = CurrentConnState();
@@ -216,7 +216,7 @@ namespace ObmeNix.Controllers
         public ActionResult DelApp(WxApp x)
         {
             bool tag = false;
-            if (StateManager.AllWxApps.ContainsKey(x.AgentId))
+            if (StateManager.WxAppsInApp(CurrentConnState().loginInfo.appId).ContainsKey(x.AgentId))
             {
                 tag = StateManager.AllWxApps[x.AgentId].Delete();
                 if (tag)
@@ -277,7 +277,7 @@ namespace ObmeNix.Controllers
             {
                 return View("SetApp", x);
             }
-            if (StateManager.AllWxApps.ContainsKey(x.AgentId))
+            if (StateManager.WxAppsInApp(CurrentConnState().loginInfo.appId).ContainsKey(x.AgentId))
             {
                 WxApp item = StateManager.AllWxApps[x.AgentId];
                 item.WxAppName = x.WxAppName;
@@ -348,9 +348,17 @@ namespace ObmeNix.Controllers
             mini.EncodingAESKey = Pubfunc.RandomString(43);
             mini.Token = Pubfunc.RandomString(10);
             mini.Url = "";
-            _Save(mp);
+            if (!_Save(mp))
+            {
+                ViewBag.ErrDesc = mp.err.ErrDescription;
+                return View("SetMiniProgram", xs);
+            }
             _AddToGlobal(mp);
-            _Save(mini);
+            if (!_Save(mini))
+            {
+                ViewBag.ErrDesc = mini.err.ErrDescription;
+                return View("SetMiniProgram", xs);
+            }
             _AddToGlobal(mini);
             return RedirectToAction("SetMiniProgram");
         }
