@@ -58,12 +58,14 @@ namespace ObmeNix.Controllers
             if (dic == null)
             {
                 dic = new Dictionary<string, Tuple<bool, string, string>>();
-                HttpContext.Cache.Add("dic", dic, null, System.Web.Caching.Cache.NoAbsoluteExpiration, new TimeSpan(0, 20, 0), System.Web.Caching.CacheItemPriority.Normal, null);
+                dic = (HttpContext.Cache.Add("dic", dic, null, System.Web.Caching.Cache.NoAbsoluteExpiration, new TimeSpan(0, 20, 0), System.Web.Caching.CacheItemPriority.Normal, null) as Dictionary<string, Tuple<bool, string, string>>) ?? dic;
             }
             Tuple<bool, string, string> tuple;
             // Negative results are cached as well. A link that is not an outer link is not looked
             // up again until the entry expires.
-            if (!dic.ContainsKey(db + "|" + rtId))
+            bool cached;
+            lock (dic) { cached = dic.ContainsKey(db + "|" + rtId); }
+            if (!cached)
             {
                 // Item1 says whether to log in, and Item2 and Item3 hold the login name and
                 // password. The default means "no outer login".
@@ -85,11 +87,11 @@ namespace ObmeNix.Controllers
                         tuple = new Tuple<bool, string, string>(true, user.Login, user.GetPwdForOuterLogin());
                     }
                 }
-                dic[db + "|" + rtId] = tuple;
+                lock (dic) { dic[db + "|" + rtId] = tuple; }
             }
             // Re-read from the dictionary so that both the new and the cached entries take the
             // same path.
-            tuple = dic[db + "|" + rtId];
+            lock (dic) { tuple = dic[db + "|" + rtId]; }
             if (tuple.Item1)
             {
                 bool bExp = false;
