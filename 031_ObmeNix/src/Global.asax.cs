@@ -61,7 +61,7 @@ namespace ObmeNix
                     string lan = WebPubFunc.GetSettings("General_Settings", "Language").ToString();
                     if (Request.UserLanguages.Length > 0)
                     {
-                        lan = Request.UserLanguages[0].Replace("-", "_");//得到当前语言
+                        lan = Request.UserLanguages[0].Replace("_", "-");//得到当前语言
                     }
                     System.Threading.Thread.CurrentThread.CurrentCulture =
                     System.Globalization.CultureInfo.CreateSpecificCulture(
