@@ -25,10 +25,13 @@ namespace ObmeNix.Models
         {
             get
             {
-                // The dictionary is shared by every request through Current and is not locked, so
-                // concurrent first reads of one db can race on Add.
-                if (!AppSettings.ContainsKey(db)) AppSettings.Add(db, GetAppSetting(db));       // 없으면 AppSettings에 추가
-                return AppSettings[db];
+                // The dictionary is shared by every request through Current, so access to it is
+                // locked.
+                lock (AppSettings)
+                {
+                    if (!AppSettings.ContainsKey(db)) AppSettings.Add(db, GetAppSetting(db));       // 없으면 AppSettings에 추가
+                    return AppSettings[db];
+                }
             }
         }
 
@@ -72,7 +75,10 @@ namespace ObmeNix.Models
         /// </summary>
         public void ReLoad()
         {
-            this.AppSettings.Clear();
+            lock (this.AppSettings)
+            {
+                this.AppSettings.Clear();
+            }
         }
     }
 }
