@@ -77,6 +77,11 @@ namespace ObmeNix.Models
             Clear();
             string sErr = "";
             IDingHelper helper = StateManager.GetDingHelper(m_st.db, ref sErr);
+            if (helper == null)
+            {
+                m_oErrInfo.SetError(-1, sErr, "", CESEnum_ErrType.NORMAL);
+                return;
+            }
            
             string sDepts = helper.GetDepts();
 

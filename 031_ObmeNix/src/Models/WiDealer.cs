@@ -424,8 +424,13 @@ namespace ObmeNix.Models
             Clear();
 
             string corpSecret = "";
-            // The secret filled in here is not used below.
+            // Without a helper the error text comes back here.
             var wxHelper = StateManager.GetWxHelper(m_st.db, ref corpSecret);
+            if (wxHelper == null)
+            {
+                m_oErrInfo.SetError(-1, corpSecret, "", CESEnum_ErrType.NORMAL);
+                return;
+            }
 
             string depts = wxHelper.GetWxDepts();
             // An empty reply means the helper failed; its error replaces this object's error.
