@@ -36,6 +36,10 @@ namespace ObmeNix.Models
            // Takes the helper for this connection's database. m_st must be set, so the
            // parameterless constructor cannot be used here.
            IDingHelper helper= DingLib.StateManager.GetDingHelper(m_st.db,ref error);
+           if (helper == null)
+           {
+               throw new System.InvalidOperationException(error);
+           }
 
            string returnVal = helper.GetDeptUsers(deptId);
 

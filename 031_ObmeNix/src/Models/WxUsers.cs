@@ -34,6 +34,10 @@ namespace ObmeNix.Models
             this.Clear();
             string rtnInfo = "";
             IWxHelper helper = StateManager.GetWxHelper(m_st.db,ref rtnInfo);
+            if (helper == null)
+            {
+                throw new System.InvalidOperationException(rtnInfo);
+            }
             string json = helper.GetWxUsers(deptId,fetch_child,status,simple);
             // A null or empty reply leaves the list empty, since it was cleared above.
             if (string.IsNullOrEmpty(json))
