@@ -181,7 +181,7 @@ namespace ObmeNix.Models
             MbListRepository r = new MbListRepository(m_oSt);
             // A function with no matching link id would leave func null; a null layout makes
             // HasListLayout false.
-            m_oListLayout = r.GetOne(func.FormList,0);
+            m_oListLayout = (func == null) ? null : r.GetOne(func.FormList,0);
         }
 
         /// <summary>
@@ -299,11 +299,10 @@ namespace ObmeNix.Models
             if (string.IsNullOrEmpty(contentInnerSpec))
                 return "";
             string s = contentInnerSpec;
-            // Both "{p1." and "{p2." collapse to "{p", so the split marker "{p#" only matches when
-            // the field part starts with "#". Example: "{p1.#a}x" becomes "{p#a}x" and splits to
-            // "", "a}x".
+            // Both "{p1." and "{p2." collapse to "{p", and the text is split on "{p" and "}".
+            // Example: "{p1.a}x" becomes "{pa}x" and splits to "", "a", "x".
             string n = contentInnerSpec.Replace("{p1.", "{p").Replace("{p2.", "{p");
-            string[] nArr = n.Split(new string[] { "{p#" }, System.StringSplitOptions.None);  // 现在每2个内容表示一个字段值的替换
+            string[] nArr = n.Split(new string[] { "{p", "}" }, System.StringSplitOptions.None);  // 现在每2个内容表示一个字段值的替换
             // Odd slots are taken as field ids and even slots as the text between them, so a
             // pattern that splits differently yields no replacement.
             for (int i = 1; i <= nArr.Length - 2; i += 2) // 开始替换
@@ -319,9 +318,8 @@ namespace ObmeNix.Models
                     // the first "#"; with no "#" IndexOf is -1 and the whole string is kept.
                     v = v.Substring(v.IndexOf("#") + 1);
                 }
-                // The replace target uses "{p#", so placeholders still written as "{p1.#" in the
-                // original text are not matched by it.
-                s = s.Replace("{p#" + fldid + "}", v);
+                // Placeholders are replaced in the original text in both the "{p1." and "{p2." forms.
+                s = s.Replace("{p1." + fldid + "}", v).Replace("{p2." + fldid + "}", v);
             }
             return s;
         }
@@ -465,9 +463,8 @@ namespace ObmeNix.Models
                             t.Flds(j).UiProp.Readonly = true;
                             if (t.Flds(j).BaseType == CESEnum_BaseType.cse_PictureType)
                             {
-                                // The picture path is looked up before the null check, so a null
-                                // picture value throws here.
-                                path = GetPicFldPath(r.get_fields(j).ToString());
+                                // A null picture value is looked up as empty and gives an empty path.
+                                path = GetPicFldPath((r.get_fields(j) == null) ? "" : r.get_fields(j).ToString());
                             }
                             string val = (r.get_fields(j) == null) ? "" : r.get_fields(j).ToString();
                             if (t.Flds(j).BaseType == CESEnum_BaseType.cse_CaseType)
