@@ -283,7 +283,7 @@ namespace ObmeNix.Models
             {
                 if (s_temp != "")
                     s_return = s_return + ",\"children\":[" + s_temp + "]";
-                s_return += "]";
+                s_return += "}]";
             }
             // Nested levels leave s_return empty and return only their children list.
             if (s_return == "")
