@@ -74,7 +74,7 @@ namespace ObmeNix.Models
             cTmpRepo tRp = new cTmpRepo();
             tRp.Connect(m_oSt, "", "");
             cTmp tmp = tRp.GetOne(rtId, CESEnum_KeyName.ecKN_Id, false);
-            string strFlds = "c.tmpId as 实时表ID," + this.FldNames(EnumFldPrefix.ecFP_NoPrefix);
+            string strFlds = "c.tmpId as 实时表ID,a.taskId,a.taskTough,a.tasKind,a.rootTaskId,a.taskInTime,a.tmpId,a.deptId,a.parentDeptId,a.rootDeptId,a.dt,a.cntsId,a.emNo,a.befId,a.delta,a.typeId,a.flowId,a.airportId";
             string strFrom = " vwFifoErrorInfo a,vesCounterserver b,vdtReg c";
             string dtName = "";
             string strWhere_OtherCond = "";
@@ -110,7 +110,7 @@ namespace ObmeNix.Models
                 strWhere_OtherCond = strWhere_OtherCond + " or (c.dt in (11,12,13,14) and c.emNo='" + safeFilter + "')";
             else
                 strWhere_OtherCond += "(c.dt in (11,12,13,14) and c.emNo='" + safeFilter + "')";
-            string wh = " a.taskId=" + taskId + " and a.uId=" + userId
+            string wh = " a.taskId=" + taskId + " and a.uId<>" + userId
                 + strJoin
                 + " and a.eventClassID=b.eventClassID and b.DictionaryEvent=5 and (";      // 5--EventIn
             wh += strWhere_OtherCond;
