@@ -32,34 +32,30 @@ namespace ObmeNix.Models
             get
             {
                 // Names are compared after ToLower, so "ABC" and "abc" share one entry.
-                if (StyleList.ContainsKey(appName.ToLower()))
+                lock(StyleList)
                 {
-                    return StyleList[appName.ToLower()];
+                    if (StyleList.ContainsKey(appName.ToLower()))
+                    {
+                        return StyleList[appName.ToLower()];
+                    }
                 }
-                else
-                {
-                    // A cache miss reads from that database on the calling request thread.
-                    return GetStyleSetting(appName);
-                }
+                // A cache miss reads from that database on the calling request thread.
+                return GetStyleSetting(appName);
             }
 
             set {
-                // The first check runs without the lock and the dictionary is not thread-safe, so
-                // a read racing a write is not protected.
-                if (!StyleList.ContainsKey(appName.ToLower()))
+                // The dictionary is not thread-safe, so every check and write runs under the lock.
+                lock(StyleList)
                 {
-                    lock(StyleList)
+                    if (!StyleList.ContainsKey(appName.ToLower()))
                     {
-                        if (!StyleList.ContainsKey(appName.ToLower()))
-                        {
-                            StyleList.Add(appName.ToLower(), value);
-                        }
+                        StyleList.Add(appName.ToLower(), value);
                     }
-                }
-                else
-                {
-                    // An existing entry is overwritten without taking the lock.
-                    StyleList[appName.ToLower()] = value;
+                    else
+                    {
+                        // An existing entry is overwritten.
+                        StyleList[appName.ToLower()] = value;
+                    }
                 }
             }
         }
@@ -75,14 +71,11 @@ namespace ObmeNix.Models
             List<MbStyle> ansList = repo.GetActiveStyles();
             // A failed read is returned but not cached, so the next request tries the database
             // again.
-            if(repo.ErrInfo.ErrNumber == 0 && !StyleList.ContainsKey(appName.ToLower()))
+            lock(StyleList)
             {
-                lock(StyleList)
+                if(repo.ErrInfo.ErrNumber == 0 && !StyleList.ContainsKey(appName.ToLower()))
                 {
-                    if (!StyleList.ContainsKey(appName.ToLower()))
-                    {
-                        StyleList.Add(appName.ToLower(), ansList);
-                    }
+                    StyleList.Add(appName.ToLower(), ansList);
                 }
             }
             return ansList;
@@ -109,11 +102,19 @@ namespace ObmeNix.Models
         public void ReLoad()
         {
             CESTypeConnState conn = GetCurrentConnState();
+            if (conn.db == null)
+            {
+                return;
+            }
             MbStyleRepository repo = new MbStyleRepository(conn);
 
             // Reloads only the database of the current user's session; other databases keep their
             // cached styles.
-            this[conn.db] = repo.GetActiveStyles();
+            List<MbStyle> ansList = repo.GetActiveStyles();
+            if (repo.ErrInfo.ErrNumber == 0)
+            {
+                this[conn.db] = ansList;
+            }
         }
     }
 }
