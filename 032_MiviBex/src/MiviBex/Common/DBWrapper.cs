@@ -79,8 +79,9 @@ namespace MiviBex.Common
         /// <param name="commandType"><see cref="System.Data.CommandType"/> if the command is a stored procedure or a TableDirect, otherwise <see cref="System.Data.CommandType">CommandType.Text</see></param>
         public static int Execute(string sql, string dbName, object param = null, IDbTransaction transaction = null, int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 // Must run before the command: it rewrites sql and param, and on DM, PostgreSQL
                 // and MariaDB it also sets the schema on this same connection.
@@ -93,8 +94,9 @@ namespace MiviBex.Common
 
         public static object ExecuteScalar(string sql, string dbName, object param = null, IDbTransaction transaction = null, int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
                 object obj = conn.ExecuteScalar(sql, param, transaction, commandTimeout, commandType);
@@ -105,8 +107,9 @@ namespace MiviBex.Common
 
         public static T ExecuteScalar<T>(string sql, string dbName, object param = null, IDbTransaction transaction = null, int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
                 T rt = conn.ExecuteScalar<T>(sql, param, transaction, commandTimeout, commandType);
@@ -134,11 +137,12 @@ namespace MiviBex.Common
             IDbTransaction transaction = null, bool buffered = true, string splitOn = "Id",
             int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query(sql, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query(sql, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -149,11 +153,12 @@ namespace MiviBex.Common
         IDbTransaction transaction = null, bool buffered = true, string splitOn = "Id",
         int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query(sql, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query(sql, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -165,11 +170,12 @@ namespace MiviBex.Common
         IDbTransaction transaction = null, bool buffered = true, string splitOn = "Id",
         int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query(sql, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query(sql, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -181,11 +187,12 @@ namespace MiviBex.Common
         IDbTransaction transaction = null, bool buffered = true, string splitOn = "Id",
         int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query(sql, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query(sql, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -196,11 +203,12 @@ namespace MiviBex.Common
         IDbTransaction transaction = null, bool buffered = true, string splitOn = "Id",
         int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query(sql, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query(sql, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -211,11 +219,12 @@ namespace MiviBex.Common
         IDbTransaction transaction = null, bool buffered = true, string splitOn = "Id",
         int? commandTimeout = null, CommandType? commandType = null)
         {
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query(sql, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query(sql, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -233,11 +242,12 @@ namespace MiviBex.Common
             {
                 return null;
             }
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var rt = conn.Query<TReturn>(sql, types, map, param, transaction, buffered, splitOn, commandTimeout, commandType);
+                var rt = conn.Query<TReturn>(sql, types, map, param, transaction, true, splitOn, commandTimeout, commandType);
                 endQuery(sql);
                 return rt;
             }
@@ -251,8 +261,9 @@ namespace MiviBex.Common
                 return null;
             }
             IDataReader rdr = null;
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
                 rdr = conn.ExecuteReader(sql, param, transaction, commandTimeout, commandType);
@@ -280,11 +291,12 @@ namespace MiviBex.Common
             {
                 return null;
             }
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var result = conn.Query(sql, param, transaction, buffered, commandTimeout, commandType);
+                var result = conn.Query(sql, param, transaction, true, commandTimeout, commandType);
                 endQuery(sql);
                 return result;
             }
@@ -299,11 +311,12 @@ namespace MiviBex.Common
             {
                 return null;
             }
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var result = conn.Query<T>(sql, param, transaction, buffered, commandTimeout, commandType);
+                var result = conn.Query<T>(sql, param, transaction, true, commandTimeout, commandType);
                 endQuery(sql);
                 return result;
             }
@@ -315,8 +328,9 @@ namespace MiviBex.Common
             {
                 return default(T);
             }
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
                 var rt = conn.QueryFirstOrDefault<T>(sql, param, transaction, commandTimeout, commandType);
@@ -334,11 +348,12 @@ namespace MiviBex.Common
             {
                 return null;
             }
-            using (var conn = DBFactory.CreateConnection(dbName))
+            using (var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null)
             {
+                var conn = ownConn ?? transaction.Connection;
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
-                var result = conn.Query(type, sql, param, transaction, buffered, commandTimeout, commandType);
+                var result = conn.Query(type, sql, param, transaction, true, commandTimeout, commandType);
                 endQuery(sql);
                 return result;
             }
@@ -350,13 +365,21 @@ namespace MiviBex.Common
             {
                 return null;
             }
-            using (var conn = DBFactory.CreateConnection(dbName))
+            var ownConn = transaction == null ? DBFactory.CreateConnection(dbName) : null;
+            var conn = ownConn ?? transaction.Connection;
+            try
             {
                 startQuery();
                 TransSql(DBFactory.DBMSType, conn, dbName, ref sql, ref param);
                 var result = conn.QueryMultiple(sql, param, transaction, commandTimeout, commandType);
                 endQuery(sql);
                 return result;
+            }
+            catch
+            {
+                if (ownConn != null)
+                    ownConn.Dispose();
+                throw;
             }
         }
 
@@ -502,8 +525,8 @@ namespace MiviBex.Common
                             {
                                 // A repeated name gets a "1" suffix so there is one list entry per
                                 // occurrence: "@id ... @id" gives id and id1, both holding the
-                                // same value. A third occurrence gives id1 again.
-                                if (listParamName.Contains(name))
+                                // same value. Further occurrences keep adding "1" until the name is unused.
+                                while (listParamName.Contains(name))
                                     name = name + "1";
                                 listParamName.Add(name);
                                 listParams.Add(new KeyValuePair<string,object>(name, prop.GetValue(param, null)));
