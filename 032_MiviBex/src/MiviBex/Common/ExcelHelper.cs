@@ -48,9 +48,14 @@ namespace MiviBex.Common
 
                 foreach (DataTable table in ds.Tables)
                 {
-                    // Sheet names must be unique within a workbook. Two tables that differ only by
-                    // the "_pivotTable" suffix map to the same name.
-                    sheet = book.CreateSheet(table.TableName.Replace("_pivotTable", "").FilterInvalidChar());
+                    // Sheet names must be unique within a workbook. A pivot table keeps its full name
+                    // when the DataSet also holds a table named without the "_pivotTable" suffix.
+                    string sheetName = table.TableName.Replace("_pivotTable", "");
+                    if (sheetName != table.TableName && ds.Tables.Contains(sheetName))
+                    {
+                        sheetName = table.TableName;
+                    }
+                    sheet = book.CreateSheet(sheetName.FilterInvalidChar());
 
                     headerRow = (HSSFRow)sheet.CreateRow(0);
 
