@@ -7,9 +7,11 @@ namespace MiviBex.Common
     public class LangHelper
     {
         private static ResourceManager mRM = null;
-        private static string rs = ConfigHelper.GetValue("DefaultCulture");
+        [ThreadStatic]
+        private static string rs;
         public static void Init(ResourceManager rm,string[] userLanguages)
         {
+            rs = ConfigHelper.GetValue("DefaultCulture");
             try
             {
                 if (userLanguages != null && userLanguages.Length > 0)
@@ -30,7 +32,7 @@ namespace MiviBex.Common
         }
         public static string GetRs()
         {
-            return rs;
+            return rs ?? ConfigHelper.GetValue("DefaultCulture");
         }
         public static string GetString(string msgId,string defaultVal="")
         {
