@@ -57,7 +57,7 @@ namespace MiviBex.Common
             }
             catch (Exception ex)
             {
-                Error("WriteLogError", ex);
+                try { _log.Error("WriteLogError", ex); } catch { }
             }
         }
 
