@@ -88,7 +88,7 @@ namespace MiviBex.Common
             try
             { SmtpMail.Send(mm); }
             catch (Exception ex)
-            { LogHelper.Error("SendQQEMail(" + to + "," + subject + "," + body + ")", ex); }
+            { LogHelper.Error("SendQQEMail(" + to + "," + subject + "," + body + ")", ex); return false; }
             return true;
         }  
     }
