@@ -32,11 +32,11 @@ namespace MiviBex.Common
         static RSACryptoServiceProvider RSA;
         static ProductPackHelper()
         {
-            RSA = new RSACryptoServiceProvider(512);
+            RSA = new RSACryptoServiceProvider(2048);
         }
         public static string Init()
         {
-            RSA = new RSACryptoServiceProvider(512);
+            RSA = new RSACryptoServiceProvider(2048);
             return RSA.ToXmlString(false);
         }
 
@@ -59,6 +59,8 @@ namespace MiviBex.Common
                     buffers = new List<byte>(Encoding.UTF8.GetBytes(EncryptHelper.MD5(buffers.ToArray())));
                 }
 
+                if (buffers == null)
+                    buffers = new List<byte>(Encoding.UTF8.GetBytes(EncryptHelper.MD5(new byte[0])));
                 if (buffers != null)
                 {
                     sm = new SignModel
