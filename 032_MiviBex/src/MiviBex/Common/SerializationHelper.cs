@@ -25,11 +25,14 @@ namespace MiviBex.Common
         public static XmlSerializer GetSerializer(Type t)
         {
             int hashCode = t.GetHashCode();
-            if (!serializer_dict.ContainsKey(hashCode))
+            lock (serializer_dict)
             {
-                serializer_dict.Add(hashCode, new XmlSerializer(t));
+                if (!serializer_dict.ContainsKey(hashCode))
+                {
+                    serializer_dict.Add(hashCode, new XmlSerializer(t));
+                }
+                return serializer_dict[hashCode];
             }
-            return serializer_dict[hashCode];
         }
         public static object Load(Type type, string filename)
         {
