@@ -93,7 +93,7 @@ namespace MiviBex.Common
 		{
 			string text = enumValue.ToString();
 			var field = enumValue.GetType().GetField(text);
-			object[] customAttributes = field.GetCustomAttributes(typeof(System.ComponentModel.DescriptionAttribute), false);
+			object[] customAttributes = field == null ? null : field.GetCustomAttributes(typeof(System.ComponentModel.DescriptionAttribute), false);
 			if (customAttributes == null || customAttributes.Length == 0)
 			{
 				return text;
