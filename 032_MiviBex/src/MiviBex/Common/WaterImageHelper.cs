@@ -74,9 +74,9 @@ namespace MiviBex.Common
             int img_height = image.Height;
 
             // The source is copied onto a new bitmap with the same pixel format and DPI.
-            // Graphics.FromImage throws for indexed pixel formats, so indexed sources such as
-            // palette GIFs stop here.
-            Bitmap img = new Bitmap(img_width, img_height, image.PixelFormat);
+            // Graphics.FromImage cannot draw on indexed pixel formats, so indexed sources such as
+            // palette GIFs are copied as 32bpp ARGB.
+            Bitmap img = new Bitmap(img_width, img_height, (image.PixelFormat & PixelFormat.Indexed) != 0 ? PixelFormat.Format32bppArgb : image.PixelFormat);
             img.SetResolution(image.HorizontalResolution, image.VerticalResolution);
             Graphics g1 = Graphics.FromImage(img);
 
@@ -174,12 +174,13 @@ namespace MiviBex.Common
             // can never be the source file.
             string retUrl = System.IO.Directory.GetParent(sourceName) + System.IO.Path.DirectorySeparatorChar.ToString()
                 + CommonHelper.GenToken() + "." + picFormat.ToString().ToLower();
-            // A failed save is only logged; the path is returned either way, and no file may exist
-            // there.
             try { image.Save(retUrl, picFormat); }
             catch (Exception err)
             {
                 LogHelper.Error("MiviBex.DrawWords=>sourceName:" + sourceName + ", waterName:" + waterName, err);
+                image.Dispose();
+                wLogo.Dispose();
+                throw;
             }
             image.Dispose();
             wLogo.Dispose();
@@ -236,7 +237,7 @@ namespace MiviBex.Common
             phHeight = image.Height;
 
             //创建一个Bitmap副本 
-            Bitmap b = new Bitmap(phWidth, phHeight, image.PixelFormat);
+            Bitmap b = new Bitmap(phWidth, phHeight, (image.PixelFormat & PixelFormat.Indexed) != 0 ? PixelFormat.Format32bppArgb : image.PixelFormat);
             b.SetResolution(image.HorizontalResolution, image.VerticalResolution);
             Graphics g = Graphics.FromImage(b);
             g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.High;
@@ -295,7 +296,7 @@ namespace MiviBex.Common
                     ypos = phHeight - imgHeight - padding;
                     break;
                 case ImagePosition.RightTop:
-                    xpos = (phWidth / 2) + (imgWidth / 2);
+                    xpos = phWidth - (imgWidth / 2) - padding;
                     ypos = imgHeight / 2 + padding;
                     break;
                 case ImagePosition.LeftTop:
@@ -356,6 +357,8 @@ namespace MiviBex.Common
             catch (Exception err)
             {
                 LogHelper.Error("MiviBex.DrawWords=>sourceName:" + sourceName, err);
+                image.Dispose();
+                throw;
             }
             image.Dispose();
 
