@@ -76,6 +76,12 @@ namespace MiviBex.Common
                 System.Windows.Forms.Application.DoEvents();
             }
 
+            if (tv_web.Document == null || tv_web.Document.Body == null)
+            {
+                tv_web.Dispose();
+                return;
+            }
+
             using (Graphics graphic = tv_web.CreateGraphics())
             {
                 // The control is resized to the full scrollable page so DrawToBitmap captures all
