@@ -66,10 +66,6 @@ namespace MiviBex.DAL {
 			strSql.Append("update [ES_Acl] set ");
 			// Numeric fields use 0 to mean "leave unchanged". A permission flag therefore cannot
 			// be reset to 0 through this method; only non-zero values are written.
-			if (model.AuthId != 0) {
-				strSql.Append("AuthId = @AuthId,");
-			}
-
 			if (model.ObjId != 0) {
 				strSql.Append("ObjId = @ObjId,");
 			}
@@ -189,7 +185,7 @@ namespace MiviBex.DAL {
 				strSql.Append("CreateWord = @CreateWord,");
 			}
 
-			strSql.Remove(strSql.Length - 2, 2);
+			strSql.Remove(strSql.Length - 1, 1);
 			// The row to change is selected only by AuthId, so the model must carry the existing
 			// key.
 			strSql.Append(" WHERE 1 = 1 AND [AuthId]=@AuthId");
@@ -287,7 +283,7 @@ namespace MiviBex.DAL {
 			,[DeleteDetails]
 			,[InitPic]
 			,[CanWatchWfProc]
-			,[CreateWord] FROM [ES_Acl] ");
+			,[CreateWord] FROM [ES_Acl] WHERE ");
 			// A field becomes a filter only when it is positive (numbers) or not blank (text).
 			// Zero or negative values and blank strings match anything. A null model adds no
 			// filters.
@@ -416,6 +412,7 @@ namespace MiviBex.DAL {
 					strSql.Append("CreateWord = @CreateWord AND ");
 				}
 			}
+			strSql.Append("1 = 1");
 			// Parameter values are bound from the same model whose fields chose the filters, so
 			// each @name appended above has a matching property.
 			try {
@@ -473,7 +470,7 @@ namespace MiviBex.DAL {
 			,[DeleteDetails]
 			,[InitPic]
 			,[CanWatchWfProc]
-			,[CreateWord] FROM [ES_Acl] ");
+			,[CreateWord] FROM [ES_Acl] WHERE ");
 			// Same filter rules as Get: only positive numbers and non-blank strings narrow the
 			// result.
 			if (model != null) {
@@ -597,6 +594,7 @@ namespace MiviBex.DAL {
 					strSql.Append("CreateWord = @CreateWord AND ");
 				}
 			}
+			strSql.Append("1 = 1");
 			// All matching rules are returned, one model per row.
 			try {
 				//执行操作。
