@@ -77,7 +77,7 @@ namespace MiviBex.DAL
             {
                 strSql.Append(" CId=@CId,");
             }
-            strSql.Remove(strSql.Length - 2, 2);
+            strSql.Remove(strSql.Length - 1, 1);
             strSql.Append(" where ManualId=@ManualId");
             try
             {
