@@ -21,9 +21,9 @@ namespace MiviBex.DAL
             int i = 0;
             StringBuilder strSql = new StringBuilder();
             strSql.Append("insert into ES_BILinkAgeManualFld(");
-            strSql.Append(" FId, targetId,sourceId, tabFields, tabNotFields,IsNoEndWith,targetclName,sourceclName,isEq )");
+            strSql.Append(" ManualId, TableFldId, DesTableFldId )");
             strSql.Append(" values (");
-            strSql.Append(" @FId, @targetId,@sourceId, @tabFields, @tabNotFields,@IsNoEndWith,@targetclName,@sourceclName,@isEq)");
+            strSql.Append(" @ManualId, @TableFldId, @DesTableFldId)");
             // Returns the identity of the inserted field row from the same batch, or 0 after a
             // logged failure.
             strSql.Append(";select CAST(scope_identity() as int)");
@@ -66,7 +66,7 @@ namespace MiviBex.DAL
             {
                 strSql.Append(" DesTableFldId=@DesTableFldId,");
             }
-            strSql.Remove(strSql.Length - 2, 2);
+            strSql.Remove(strSql.Length - 1, 1);
             // The match is on ManualId, so every field row of that rule receives the same values.
             strSql.Append(" where ManualId=@ManualId");
             try
@@ -152,7 +152,7 @@ namespace MiviBex.DAL
         {
             // With a null model, or no filter above zero, no condition is added and every field
             // row is read.
-            StringBuilder strSql = new StringBuilder("select MLinkAgeFld.* from ES_BILinkAgeManualFld AS MLinkAgeFld");
+            StringBuilder strSql = new StringBuilder("select MLinkAgeFld.* from ES_BILinkAgeManualFld AS MLinkAgeFld where 1=1");
 
             if (model != null)
             {
