@@ -22,7 +22,7 @@ namespace MiviBex.DAL
         {
             int resultCount = 0;
             // All five columns come straight from the model, so none is defaulted here.
-            StringBuilder strSql = new StringBuilder("INSERT INTO `ES_BILinkage` (CId,Desc,RelationPath,DesCId,DesRelationPath) VALUES (@CId,@Desc,@RelationPath,@DesCId,@DesRelationPath)");
+            StringBuilder strSql = new StringBuilder("INSERT INTO `ES_BILinkage` (CId,`Desc`,RelationPath,DesCId,DesRelationPath) VALUES (@CId,@Desc,@RelationPath,@DesCId,@DesRelationPath)");
             try
             {
                 resultCount = DBWrapper.AddModel(strSql.ToString(), dbName, model);
@@ -54,7 +54,7 @@ namespace MiviBex.DAL
             // non-zero. Each is gated by a different field than the one it writes.
             if (model.CId != 0)
             {
-                strSql.Append("Desc=@Desc, ");
+                strSql.Append("`Desc`=@Desc, ");
             }
             if (model.DesCId != 0)
             {
