@@ -213,9 +213,9 @@ namespace MiviBex.DAL
                      dbName,
                      (l, lf) =>
                      {
-                         // The logic id is copied from the field part of the joined row, so that
-                         // part supplies the grouping key.
-                         l.LogicId = lf.LogicId;
+                         // The logic id is copied from the field part of the joined row when that
+                         // part is present, so it supplies the grouping key.
+                         if (lf != null) l.LogicId = lf.LogicId;
                          ES_BITableLogicModel cachedLogicModel;
                          // The first row seen for a LogicId becomes the cached instance; later
                          // rows for the same id only contribute their field pair to it.
