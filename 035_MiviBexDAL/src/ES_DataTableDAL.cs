@@ -293,11 +293,11 @@ FROM   [ES_DataTable] where 1=1 ");
                 }
                 if (!string.IsNullOrWhiteSpace(model.Schem))
                 {
-                    strSql.Append(" and [Schem] like N+'%'+RTRIM(@Schem)+'%' ");
+                    strSql.Append(" and [Schem] like N'%'+RTRIM(@Schem)+'%' ");
                 }
                 if (!string.IsNullOrWhiteSpace(model.Catalog))
                 {
-                    strSql.Append(" and [Catalog] like N+'%'+RTRIM(@Catalog)+'%' ");
+                    strSql.Append(" and [Catalog] like N'%'+RTRIM(@Catalog)+'%' ");
                 }
                 if (!string.IsNullOrWhiteSpace(model.RefName))
                 {
