@@ -62,7 +62,7 @@ namespace MiviBex.DAL
             {
                 // The row is matched only when both SesId and AuthToken agree. A session id paired
                 // with a different token matches nothing.
-                return DBWrapper.GetModel<ES_SesLogModel>(sql, "", new { SesId = session.SesId, AuthToken = session.AuthToken });
+                return DBWrapper.GetModel<ES_SesLogModel>(sql, "", session);
             }
             catch (Exception ex)
             {
