@@ -40,6 +40,7 @@ namespace MiviBex.DAL
         {
             StringBuilder strSql = new StringBuilder(@"	 SELECT	[Id],	[Version],[UseSmtp],[SmtpServer]		,[SmtpPort],[SmtpAuth],[SmtpUseSsl],[SmtpMaxNum]		,[EmailSender],[EmailAddress],[EmailPassword],[UseSms]		,[UseIm],[Spec],[SysPwd],[TimeOut]		,[LoginNewsUrl],[LoginTitle],[UseOtpAuth],[OtpConfName]		,[SavePwd],[UseNfs],[LoginWindowCaption],[RegUserEnabled]		,[ResetPwd],[HasLoginTitle]	  FROM [ES_SysInfo]");
 
+            strSql.Append(" WHERE 1=1 ");
             // A null model adds no filter and lists every row.
             if (model != null)
             {
@@ -77,17 +78,17 @@ namespace MiviBex.DAL
                 }
                 if (!string.IsNullOrWhiteSpace(model.EmailSender))
                 {
-                    // The pattern text is taken from the string literal as written. Change these
+                    // The pattern is built from the parameter value with a trailing wildcard. Change these
                     // LIKE clauses together with the matching parameter values.
-                    strSql.Append(" and [EmailSender] like '+RTRIM(@EmailSender)+%' ");
+                    strSql.Append(" and [EmailSender] like RTRIM(@EmailSender)+'%' ");
                 }
                 if (!string.IsNullOrWhiteSpace(model.EmailAddress))
                 {
-                    strSql.Append(" and [EmailAddress] like '+RTRIM(@EmailAddress)+%' ");
+                    strSql.Append(" and [EmailAddress] like RTRIM(@EmailAddress)+'%' ");
                 }
                 if (!string.IsNullOrWhiteSpace(model.EmailPassword))
                 {
-                    strSql.Append(" and [EmailPassword] like '+RTRIM(@EmailPassword)+%' ");
+                    strSql.Append(" and [EmailPassword] like RTRIM(@EmailPassword)+'%' ");
                 }
                 if (model.UseSms > 0)
                 {
@@ -99,11 +100,11 @@ namespace MiviBex.DAL
                 }
                 if (!string.IsNullOrWhiteSpace(model.Spec))
                 {
-                    strSql.Append(" and [Spec] like '+RTRIM(@Spec)+%' ");
+                    strSql.Append(" and [Spec] like RTRIM(@Spec)+'%' ");
                 }
                 if (!string.IsNullOrWhiteSpace(model.SysPwd))
                 {
-                    strSql.Append(" and [SysPwd] like '+RTRIM(@SysPwd)+%' ");
+                    strSql.Append(" and [SysPwd] like RTRIM(@SysPwd)+'%' ");
                 }
                 if (model.TimeOut > 0)
                 {
@@ -115,7 +116,7 @@ namespace MiviBex.DAL
                 }
                 if (!string.IsNullOrWhiteSpace(model.LoginTitle))
                 {
-                    strSql.Append(" and [LoginTitle] like '+RTRIM(@LoginTitle)+%' ");
+                    strSql.Append(" and [LoginTitle] like RTRIM(@LoginTitle)+'%' ");
                 }
                 if (model.UseOtpAuth > 0)
                 {
@@ -123,7 +124,7 @@ namespace MiviBex.DAL
                 }
                 if (!string.IsNullOrWhiteSpace(model.OtpConfName))
                 {
-                    strSql.Append(" and [OtpConfName] like '+RTRIM(@OtpConfName)+%' ");
+                    strSql.Append(" and [OtpConfName] like RTRIM(@OtpConfName)+'%' ");
                 }
                 if (model.SavePwd > 0)
                 {
@@ -135,7 +136,7 @@ namespace MiviBex.DAL
                 }
                 if (!string.IsNullOrWhiteSpace(model.LoginWindowCaption))
                 {
-                    strSql.Append(" and [LoginWindowCaption] like '+RTRIM(@LoginWindowCaption)+%' ");
+                    strSql.Append(" and [LoginWindowCaption] like RTRIM(@LoginWindowCaption)+'%' ");
                 }
                 if (model.RegUserEnabled > 0)
                 {
