@@ -94,9 +94,9 @@ namespace MiviBex.BLL
             foreach (int dt in dtList)
             {
                 List<ES_RttsModel> flist = ES_RttsBLL.GetList(dt);
-                // A table's rules are only walked when at least one rule has grouping, so a table
-                // with no grouping never deletes stale auto entries here.
-                if (flist != null && flist.Where(b => b.HasGrp == 1).Count() > 0)
+                // A table's rules are walked even when none has grouping, so stale auto entries
+                // are still deleted here.
+                if (flist != null)
                 {
                     foreach (ES_RttsModel rtts in flist)
                     {
