@@ -149,8 +149,8 @@ namespace MiviBex.BLL
         {
             // Row-axis date fields get the date-group suffix and value-axis fields the aggregation
             // suffix, but only when no Rename is set, since a rename replaces the generated name.
-            // BITableField must be non-null here, otherwise its DataField access throws.
-            if (fld.Axis == (int)AnalyseAxisType.Row && fld.BITableField.DataField != null && fld.BITableField.DataField.BaseType == (int)ColType.SQLDate)
+            // A field with no BITableField is treated as a non-date field.
+            if (fld.Axis == (int)AnalyseAxisType.Row && fld.BITableField != null && fld.BITableField.DataField != null && fld.BITableField.DataField.BaseType == (int)ColType.SQLDate)
             {
                 if (fld.DateGroupType > 0)
                 {//日期组名
@@ -168,7 +168,7 @@ namespace MiviBex.BLL
         {
             // Unlike the method above, every non-value axis gets the date-group suffix, not just
             // the row axis.
-            if ((fld.Axis != (int)AnalyseAxisType.Value) && fld.BITableField.DataField != null && fld.BITableField.DataField.BaseType == (int)ColType.SQLDate)
+            if ((fld.Axis != (int)AnalyseAxisType.Value) && fld.BITableField != null && fld.BITableField.DataField != null && fld.BITableField.DataField.BaseType == (int)ColType.SQLDate)
             {
                 if (fld.DateGroupType > 0)
                 {//日期组名
