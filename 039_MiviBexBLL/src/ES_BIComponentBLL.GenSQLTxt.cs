@@ -83,13 +83,14 @@ namespace MiviBex.BLL
                             if (mapFld != null)
                             {
                                 fldName = "dt." + ES_BITableBLL.GetFldName(mapFld) + "";
+                                string codeRange = string.Join(",", fld.BIAnalyseDrill.CodeRange.ToIntArray(','));
                                 if (!string.IsNullOrWhiteSpace(condition))
                                 {
-                                    condition = condition + " and (" + fldName + " in (" + fldName + ") or " + fldName + "='')";
+                                    condition = condition + " and (" + fldName + " in (" + codeRange + ") or " + fldName + "='')";
                                 }
                                 else
                                 {
-                                    condition = " (" + fldName + " in (" + fldName + ") or " + fldName + "='')";
+                                    condition = " (" + fldName + " in (" + codeRange + ") or " + fldName + "='')";
                                 }
                             }
                         }
@@ -432,7 +433,7 @@ namespace MiviBex.BLL
             string sql = "select " + fields.TrimEnd(',') + "" + view + condition + groupbys;
             if (HasSumMode > 0)
             {
-                string csqlCondition = string.IsNullOrWhiteSpace(condition) ? "" : condition.Replace("dt.", "csql.");
+                string csqlCondition = string.IsNullOrWhiteSpace(condition) ? "" : " having" + condition.Substring(6);
                 sql = "select " + fields.TrimEnd(',') + "" + view + groupbys + csqlCondition;
             }
             if (tsqls.Count == 0)
