@@ -84,16 +84,16 @@ namespace MiviBex.BLL
                                                     ruleMsg = "[" + fldName + "] 大于等于 " + ss[0] + " 且 [" + fldName + "] 小于等于 " + ss[1];
                                                 }
                                                 break;
-                                            // The SQL uses between, which includes both ends,
-                                            // while the rule text says strictly greater and less,
-                                            // so the text and the condition differ at the bounds.
+                                            // The SQL uses strict greater and less comparisons, so
+                                            // rows equal to either bound are excluded, as the rule
+                                            // text says.
                                             case (int)FilterTypeEnum.Numeric3:
                                                 var sss = d.Value.Split(',');
                                                 var numFrom3 = ToSqlNumber(sss[0]);
                                                 var numTo3 = ToSqlNumber(sss[1]);
                                                 if (numFrom3 != null && numTo3 != null)
                                                 {
-                                                    filterCond = fldName + " between " + numFrom3 + " and " + numTo3;
+                                                    filterCond = fldName + " > " + numFrom3 + " and " + fldName + " < " + numTo3;
                                                     ruleMsg = "[" + fldName + "] 大于 " + sss[0] + " 且 [" + fldName + "] 小于 " + sss[1];
                                                 }
                                                 break;
@@ -135,7 +135,7 @@ namespace MiviBex.BLL
                                                 // its parts comma-separated and in the same order as
                                                 // FilterTableFldIds; e.g. "[A,1][B,2]" gives two
                                                 // groups.
-                                                var regex = new System.Text.RegularExpressions.Regex(@"\[(([^,]\w+,?)+)\]");
+                                                var regex = new System.Text.RegularExpressions.Regex(@"\[(([^,\]]\w*,?)+)\]");
                                                 foreach (System.Text.RegularExpressions.Match match in regex.Matches(d.Value))
                                                 {
                                                     var str = match.Groups[0].ToString().TrimStart('[');
