@@ -82,6 +82,10 @@ namespace MiviBex.BLL
 					{
 						CId = item.SrcCId
 					});
+					if (srcComponent == null)
+					{
+						continue;
+					}
 					foreach (ES_BIAnalyseUserLinkageValueModel linkageParam in item.LinkageParams)
 					{
 						ES_BITableFieldModel fld = component.Table.FieldList.FirstOrDefault((ES_BITableFieldModel f) => f.TableFldId == linkageParam.TFid);
@@ -150,7 +154,7 @@ namespace MiviBex.BLL
 						if (srcComponent.ChartType == 8)
 						{
 							string multiWhere = "";
-							foreach (string item2 in from v in linkageParam.TFValue.Split(',')
+							foreach (string item2 in from v in (linkageParam.TFValue ?? "").Split(',')
 								where !string.IsNullOrWhiteSpace(v)
 								select v)
 							{
