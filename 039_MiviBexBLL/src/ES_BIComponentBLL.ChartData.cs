@@ -179,7 +179,7 @@ namespace MiviBex.BLL
                         //x轴 和series的处理
                         if (i == 0)
                         {
-                            string series = "['data','__pivot_';";
+                            string series = "['data','__pivot_'";
 
                             for (int j = 0; j < table.Columns.Count; j++)
                             {
@@ -235,7 +235,7 @@ namespace MiviBex.BLL
                         }
                         else
                         {
-                            sbData.AppendFormat("[{0},{1}],\n", xField.TrimEnd('#').TrimEnd('#').TrimEnd('#'), nsfss);//--可能数据不止一个x字段维度
+                            sbData.AppendFormat("['{0}'{1}],\n", xField.TrimEnd('|'), nsfss.Replace("|", ","));//--可能数据不止一个x字段维度
                         }
                     }
                 }
@@ -278,7 +278,7 @@ namespace MiviBex.BLL
                     fieldValue = (rowData[i] ?? "").Replace("'", "''");
                     if (tableWhereStr.ContainsKey(fld.BITableField.DataField.DtId))
                     {
-                        tableWhereStr[fld.BITableField.DataField.DtId] += " " + fld.BITableField.DataField.FldName +
+                        tableWhereStr[fld.BITableField.DataField.DtId] += " AND " + fld.BITableField.DataField.FldName +
                         " = '" + fieldValue + "' ";
                     }
                     else
@@ -325,8 +325,8 @@ namespace MiviBex.BLL
                     {
                         if (tableWhereStr.ContainsKey(dataTable.DtId))
                         {
-                            component.SQLTxt = tableWhereStr[dataTable.DtId];
-                            string sql = ES_BITableBLL.ProcSystemVar(component.SQLTxt, user);
+                            string whereSql = "SELECT * FROM " + dataTable.DtName + " WHERE " + tableWhereStr[dataTable.DtId];
+                            string sql = ES_BITableBLL.ProcSystemVar(whereSql, user);
                             DataTable dataTable2 = ES_BIComponentDAL.GetTable(component.Title + component.CId, sql, ES_ApplicationBLL.GetDBName(0), user, ref errMsg);
                             //默认取第一个 准确来说 应该是最后一个 按照 英文模板
                             if (string.IsNullOrWhiteSpace(errMsg))
