@@ -154,11 +154,11 @@ namespace MiviBex.BLL
                                 for (int j = 0; j < arr.Length; j++)
                                 {
                                     //输出所有国家和省名字
-                                    if (string.IsNullOrWhiteSpace(provinceName))
+                                    if (j == arr.Length - 1 && string.IsNullOrWhiteSpace(provinceName))
                                     {
                                         provinceName = arr[j];
                                     }
-                                    else if (geoCoord && provinceName != arr[j])
+                                    else if (j == arr.Length - 1 && geoCoord && provinceName != arr[j])
                                     {
                                         geoCoord = false;
                                     }
@@ -249,9 +249,9 @@ namespace MiviBex.BLL
             cid = Add(c);
             //指标
             pcol = pcol + 1;
-            // Aggregate has no seed, so it throws if no selected field is an index with a sum mode
-            // other than DoNotStat. With fields "A" and "B" the title ends in "_A_B".
-            c = new MiviBex.Model.ES_BIComponentModel { ObjId = board.ObjId, Type = 3, StaticType = 0, FilterType = 0, Margin = "0," + pcol + ",18,4", ChartType = 4, ChartStyle = 1, ChartSize="5,5", Title = table.TableName +" "+ LangHelper.GetString("Chart_Summary") + "_" + selFld.Where(s => s.IsIndex == true && s.sum != SumMode.DoNotStat).Select(s => s.fldname).Aggregate((i, j) => i + "_" + j), TableId = tableId };
+            // Aggregate starts from an empty seed, so the suffix is empty if no selected field is an
+            // index with a sum mode other than DoNotStat. With fields "A" and "B" the title ends in "_A_B".
+            c = new MiviBex.Model.ES_BIComponentModel { ObjId = board.ObjId, Type = 3, StaticType = 0, FilterType = 0, Margin = "0," + pcol + ",18,4", ChartType = 4, ChartStyle = 1, ChartSize="5,5", Title = table.TableName +" "+ LangHelper.GetString("Chart_Summary") + selFld.Where(s => s.IsIndex == true && s.sum != SumMode.DoNotStat).Select(s => s.fldname).Aggregate("", (i, j) => i + "_" + j), TableId = tableId };
             c.TitleHtml = c.Title;
             cid = Add(c);
             // Ordered by sum mode so fields with sum mode 0 are added first, as group axis 1, and
