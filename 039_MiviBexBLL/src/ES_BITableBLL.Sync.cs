@@ -26,7 +26,7 @@ namespace MiviBex.BLL
         public static void Sync(ES_SesLogModel user)
         {
             //将不存在的业务对象或数据表对应的报表删除
-            var tableList = ES_BITableBLL.GetList(null).Where(x => x.BuiltIn == 1).ToList();
+            var tableList = ES_BITableBLL.GetList(null).Where(x => x.BuiltIn > 0).ToList();
             // Only business objects with ClassId above zero take part. A report table whose object
             // has ClassId zero or less therefore counts as orphaned at the check below and is
             // deleted.
@@ -56,8 +56,8 @@ namespace MiviBex.BLL
             if (del)
             {
                 // Reloads the list so later lookups by ObjId or DtId cannot match a table deleted
-                // above. Only built-in tables, BuiltIn 1, are reloaded.
-                tableList = ES_BITableBLL.GetList(null).Where(x => x.BuiltIn == 1).ToList();
+                // above. Only built-in tables, BuiltIn above zero, are reloaded.
+                tableList = ES_BITableBLL.GetList(null).Where(x => x.BuiltIn > 0).ToList();
             }
 
             // Must run before any field row is added or updated below; it pairs with SyncEnd at
@@ -70,7 +70,7 @@ namespace MiviBex.BLL
             foreach (var bo in boList)
             {
                 //根据boId得到biTable
-                var biTable = tableList.FirstOrDefault(x => x.ObjId == bo.ObjId);
+                var biTable = tableList.FirstOrDefault(x => x.ObjId == bo.ObjId && x.BuiltIn != 3);
 
                 //将业务对象更新到presentationtable表中
                 if (biTable == null)
@@ -155,7 +155,7 @@ namespace MiviBex.BLL
                                         // Rewrites this table's piece of the select so the
                                         // repeated column carries its alias, for example "Code"
                                         // becomes "Code AS Code1".
-                                        fieldStr = fieldStr.Replace(fList[i].FldName + ",", fList[i].FldName + " AS " + fList[i].RealName).TrimEnd(',');
+                                        fieldStr = (fieldStr + ",").Replace(fList[i].FldName + ",", fList[i].FldName + " AS " + fList[i].RealName + ",").TrimEnd(',');
                                     }
                                     else
                                     {
@@ -183,7 +183,7 @@ namespace MiviBex.BLL
                             var fieldStr2 = GetJoinExpr(dtList2);
 
                             //1.4 将该对象的所有任务更新到字段表中
-                            biTable.DataView = dataView.TrimEnd(',') + " FROM " + fieldStr2;
+                            biTable.DataView = dataView.TrimEnd(',', ' ') + " FROM " + fieldStr2;
                             // Saves the object's report table. The returned id keys its field
                             // rows.
                             tableId = ES_BITableBLL.Add(biTable);
@@ -293,6 +293,7 @@ namespace MiviBex.BLL
                         var k = 1;
                         // Order numbers follow the order in which the field list is returned,
                         // starting at 1.
+                        if (std != null)
                         foreach (var fld in ES_DataFieldBLL.GetFieldList(std.StdId))
                         {
                             ES_BITableFieldBLL.Add(
@@ -383,7 +384,7 @@ namespace MiviBex.BLL
                                     {
                                         dupFldDic[fldList[i].FldName] += 1;
                                         fldList[i].RealName = fldList[i].FldName + dupFldDic[fldList[i].FldName];
-                                        fieldStr = fieldStr.Replace(fldList[i].FldName + ",", fldList[i].FldName + " AS " + fldList[i].RealName).TrimEnd(',');
+                                        fieldStr = (fieldStr + ",").Replace(fldList[i].FldName + ",", fldList[i].FldName + " AS " + fldList[i].RealName + ",").TrimEnd(',');
                                     }
                                     else
                                     {
@@ -437,7 +438,7 @@ namespace MiviBex.BLL
                             var fieldStr2 = GetJoinExpr(dtList3);
 
                             //1.4 将该对象的所有任务更新到字段表中
-                            biTable.DataView = dataView.TrimEnd(',') + " FROM " + fieldStr2;
+                            biTable.DataView = dataView.TrimEnd(',', ' ') + " FROM " + fieldStr2;
                             // Update instead of Add keeps the table id that existing field rows
                             // refer to.
                             Update(biTable);
@@ -486,7 +487,7 @@ namespace MiviBex.BLL
                                 // Looks for a stored continuation entry with this object id. If
                                 // none is found, one is created by changing biTable and adding it
                                 // as a new record.
-                                var biTable2 = tableList.FirstOrDefault(x => x.ObjId == biTable.ObjId);
+                                var biTable2 = tableList.FirstOrDefault(x => x.ObjId == biTable.ObjId && x.BuiltIn == 3);
 
                                 //根据boid得到biTable
                                 if (biTable2 == null)
@@ -614,6 +615,7 @@ namespace MiviBex.BLL
                         Update(biTable);
 
                         var k = 1;
+                        if (std != null)
                         foreach (var fld in ES_DataFieldBLL.GetFieldList(std.StdId))
                         {
                             var fieldModel = biTable.FieldList.FirstOrDefault(
