@@ -94,6 +94,7 @@ namespace MiviBex.BLL
                 joinTableLst.Clear();
                 rreFidDict.Clear();
                 unionGroupSrcNode = null;
+                isHasGroup2 = true;
 
                 foreach (var grpNode in nodeList.Where(n => n.GroupId == grp.GroupId))
                 {
@@ -324,7 +325,7 @@ namespace MiviBex.BLL
                         {
                             if (grpSqlDict[grp.GroupId].Trim().StartsWith("select " + MiviBex.Common.DBWrapper.Top))
                             {
-                                grpSqlDict[grp.GroupId] = "select "+grpSqlDict[grp.GroupId]+ ruleSpec;
+                                grpSqlDict[grp.GroupId] = grpSqlDict[grp.GroupId]+ ruleSpec;
                                 continue;
                             }
 
@@ -492,11 +493,11 @@ namespace MiviBex.BLL
                                     var findUnionLtbl = rGrpSql.ToUpper().Replace("(SELECT ", "");
                                     findUnionLtbl = findUnionLtbl.Substring(0,findUnionLtbl.IndexOf("FROM "));
 
-                                    if (findUnionLtbl.Contains(" as [" + rFldName + "]") || findUnionLtbl.Contains("].[" + rFldName + "] as [" + rFldName))
+                                    if (findUnionLtbl.Contains((" as [" + rFldName + "]").ToUpper()) || findUnionLtbl.Contains(("].[" + rFldName + "] as [" + rFldName).ToUpper()))
                                     {
                                         for (int i = 1; i <= 100; i++)
                                         {
-                                            if (findUnionLtbl.Contains("].[" + rFldName + "] as [" + rFldName + "" + i + "]"))
+                                            if (findUnionLtbl.Contains(("].[" + rFldName + "] as [" + rFldName + "" + i + "]").ToUpper()))
                                             {
                                                 rFldName = rFldName + "" + i;
                                                 break;
