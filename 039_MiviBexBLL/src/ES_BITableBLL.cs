@@ -128,14 +128,14 @@ namespace MiviBex.BLL
                 sql = sql.Replace("${ES_BITable.DispName}", QuoteSqlValue(objUser.DispName));
                 sql = sql.Replace("${ES_BITable.DeptName}", QuoteSqlValue(objUser.DeptName));
 
-                if (sql.Contains("${ES_BITable.DeptCode}") || sql.Contains("${ES_BITable.DeptFullName}") || sql.Contains("${ES_BITable.YYBName}"))
+                if (sql.Contains("${ES_BITable.DeptCode}") || sql.Contains("${ES_BITable.DeptFullName}") || sql.Contains("${ES_BITable.YYB}") || sql.Contains("${ES_BITable.YYBName}"))
                 {
                     var objDept = ES_DeptBLL.Get(new ES_DeptModel { DeptId = objUser.DeptId });
                     if (objDept != null)
                     {
                         sql = sql.Replace("${ES_BITable.DeptCode}", "'" + objDept.DeptId + "'");
                         sql = sql.Replace("${ES_BITable.DeptFullName}", QuoteSqlValue(objDept.FullName));
-                        if (sql.Contains("${ES_BITable.YYB}"))
+                        if (sql.Contains("${ES_BITable.YYB}") || sql.Contains("${ES_BITable.YYBName}"))
                         {
                             int[] ids = ConvertHelper.ToInt32Array(objDept.Path.Trim('.'), '.');
                             if (ids.Length > 0)
@@ -201,6 +201,7 @@ namespace MiviBex.BLL
                     ES_DataFieldBLL.DeleteByDtId(model.DtId);
                     foreach (ES_BITableFieldModel field in model.FieldList.Where(D => D.ShowField == (int)CESEnum_YN.Y))
                     {
+                        if (string.IsNullOrWhiteSpace(field.Rename) && field.DataField == null) continue;
                         int dtnewid = ES_SysIdDAL.GetSysId(CESEnum_SysId.ES_DataField, 1, ES_ApplicationBLL.GetDBName());
                         string expr = string.IsNullOrWhiteSpace(field.Rename) ? field.DataField.FldName : field.Rename;
                         ES_DataFieldBLL.Add(new ES_DataFieldModel
@@ -237,6 +238,7 @@ namespace MiviBex.BLL
                         model.DtId = viewId;
                         foreach (ES_BITableFieldModel field in model.FieldList.Where(D => D.ShowField == 1))
                         {
+                            if (string.IsNullOrWhiteSpace(field.Rename) && field.DataField == null) continue;
                             int dtnewid = ES_SysIdDAL.GetSysId(CESEnum_SysId.ES_DataField, 1, ES_ApplicationBLL.GetDBName());
                             string expr = string.IsNullOrWhiteSpace(field.Rename) ? field.DataField.FldName : field.Rename;
                             ES_DataFieldBLL.Add(new ES_DataFieldModel
