@@ -433,6 +433,10 @@ namespace MiviBex.BLL
                 List<ES_BITableLogicFldModel> logFlds = ES_BITableLogicFldBLL.GetList(new ES_BITableLogicFldModel() { LogicId = log.LogicId });
                 foreach (ES_BITableLogicFldModel fld in logFlds)
                 {
+                    if (!mapFldId.ContainsKey(fld.SrcTableFldId))
+                    {
+                        continue;
+                    }
                     ES_BITableLogicFldBLL.Add(new ES_BITableLogicFldModel()
                     {
                         LogicId = newLogId,
