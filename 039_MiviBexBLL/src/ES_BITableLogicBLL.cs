@@ -131,7 +131,8 @@ namespace MiviBex.BLL
             {
                 // The stored logic and its saved field pairs are the starting list. New pairs are
                 // added only when that exact source/destination field pair is not already there.
-                logic = Get(new ES_BITableLogicModel() { TableId=srcTable.TableId, SrcTableId = srcTable.TableId, DesTableId = desTable.TableId });
+                logic = Get(new ES_BITableLogicModel() { TableId=srcTable.TableId, SrcTableId = srcTable.TableId, DesTableId = desTable.TableId })
+                    ?? new ES_BITableLogicModel() { TableId = srcTable.TableId, SrcTableId = srcTable.TableId, DesTableId = desTable.TableId, FldList = new List<ES_BITableLogicFldModel>() };
                 List<ES_BITableModel> lstTable = ES_BITableBLL.GetList();
 
                 //标准
@@ -162,6 +163,8 @@ namespace MiviBex.BLL
 
                                         rtfs = lstRtfs.FirstOrDefault((o) => o.RtfId == ConvertHelper.ToInt32(arrRet[1]));
                                         ES_BITableFieldModel stdRet = desTable.FieldList.FirstOrDefault(o => o.FldId == ConvertHelper.ToInt32(arrRet[0]));
+                                        if (rtfs == null || stdRet == null)
+                                            continue;
                                         ES_BITableFieldModel srcFld = srcTable.FieldList.FirstOrDefault((o) => o.FldId == rtfs.FldId);
                                         ES_BITableFieldModel desFld = desTable.FieldList.FirstOrDefault((o) => o.FldId == stdRet.FldId);
                                         if (srcFld != null && desFld != null && logic.FldList.FirstOrDefault((o) => o.SrcTableFldId == srcFld.TableFldId && o.DesTableFldId == desFld.TableFldId) == null)
