@@ -367,6 +367,8 @@ namespace MiviBex.BLL
                         field = dbTable.Fields.Item(dict[colRealName]);
                     }
 
+                    var regName = field.Name;
+                    var regPicType = field.PicType;
                     field.Name = natabF.columnName;
 
                     field.RealName = natabF.columnName;
@@ -398,8 +400,8 @@ namespace MiviBex.BLL
                     { 
                         // Existing fields keep their registered Name and PicType, overriding the
                         // column-name defaults set above.
-                        field.Name = dbTable.Fields.Item(dict[colRealName]).Name;
-                        field.PicType = dbTable.Fields.Item(dict[colRealName]).PicType;
+                        field.Name = regName;
+                        field.PicType = regPicType;
                         //从剩下加载出来的字段表中移除此字段
                         dict.Remove(colRealName);
                     }
