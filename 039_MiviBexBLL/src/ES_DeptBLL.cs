@@ -32,7 +32,7 @@ namespace MiviBex.BLL
                 pId = c.SuperId,
                 name = c.DeptName,
                 open = false,
-                nocheck = true,
+                nocheck = false,
                 @checked = selDeptIds == null ? false : selDeptIds.Contains(c.DeptId),
             });
             return LstTempNodes.ToList().ToJson();
