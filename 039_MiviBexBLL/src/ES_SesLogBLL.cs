@@ -47,6 +47,10 @@ namespace MiviBex.BLL
                         {
                             HttpContext.Current.Session["_dict"] = model;
                         }
+                        else
+                        {
+                            FileHelper.DeleteFile(spath);
+                        }
                     }
                     else
                     {
@@ -60,7 +64,7 @@ namespace MiviBex.BLL
             // null is returned.
             if (dict != null && dict.AuthTokenExpire <= DateTime.Now)
             {
-                LogOff();
+                LogOff(dict);
                 dict = null;
             }
             return dict;
