@@ -1131,6 +1131,15 @@ public abstract partial class BOSet : BaseDBOperator
                     if (string.IsNullOrEmpty(dpFlds))
                         dpFlds = tb.FldNames(EnumFldPrefix.tableName, false, false, true, false, "", true, false, false, false, false);
                 }
+                else
+                {
+                    // A sub table that is not registered lists its fk fields instead.
+                    dpFlds = "";
+                    foreach (string fkFld in fk.arrFks)
+                    {
+                        Pubfunc.f_appItemToList(fk.subTable + "." + fkFld + " as " + fkFld, ref dpFlds, ",");
+                    }
+                }
                 char[] charsSep = new char[] { FldSepChar };
                 arrDispFld = dpFlds.Split(charsSep);
 
@@ -1812,6 +1821,17 @@ public abstract partial class BOSet : BaseDBOperator
             // table, so it returns only the children of matching main rows.
             __GetWhereClause(ref arrViewNames, ref whereStr, ref whereParam, ref filterInSub);
             whereStr = _sqlWherePkEqFk(subTname, whereStr, true);
+
+            // By pk, only the children of the given main record are fetched; index -1 keeps the
+            // join conditions alone.
+            if (getIt && mainRecIndex >= 0)
+            {
+                string pkWhere = m_MainTable.GetWherePartByPk(ref whereParam, EnumFldPrefix.viewName, false, mainRecIndex, false, false);
+                if (!string.IsNullOrEmpty(pkWhere))
+                {
+                    Pubfunc.f_appItemToList(pkWhere, ref whereStr, " and ");
+                }
+            }
 
             string truncateFields = tb.FldNames(EnumFldPrefix.viewName, false, false, false, false);
             string viewNames = MakeDbViewNameList(tb, true, true);

@@ -492,10 +492,9 @@ public  abstract  class BOSet: BaseDBOperator
         {
             t = MainTable;
         }
-        // For the main table the name is empty and is not a sub-table key, so the method returns
-        // without adding an alternate key.
-        if (!m_hSubTables.ContainsKey(tableName)) { return; }
-        t = SubTable(tableName);
+        // A name that is not a sub-table key returns without adding an alternate key.
+        else if (!m_hSubTables.ContainsKey(tableName)) { return; }
+        else { t = SubTable(tableName); }
         t.AddAk(akFlds, 0);
     }
 
@@ -1101,9 +1100,11 @@ public  abstract  class BOSet: BaseDBOperator
             // 执行批处理，循环结果集
             if (useBatch)
             {
-                // The batch result is not checked here, unlike in GetOne; with no result sets, the
-                // loop is simply skipped.
-                m_oDba.ExecQueryBatch();
+                // As in GetOne, a failing batch throws and the catch block records the error.
+                if (!m_oDba.ExecQueryBatch())
+                {
+                    throw new ESDBException(m_oDba.errDescription);
+                }
                 if (m_oDba.rsListLengh > 0)
                 {
                     for (i = 0; i < m_oDba.rsListLengh; i++)
@@ -1355,9 +1356,16 @@ public  abstract  class BOSet: BaseDBOperator
                         if(string.IsNullOrEmpty(dftDescFlds)) 
                             dftDescFlds = t.FldNames(EnumFldPrefix.tableName, false, false, true, false, "", true, false, false, false, false, true);
                     }
+                    else
+                    {
+                        dftDescFlds = "";
+                        foreach (string fk in r.Fks)
+                        {
+                            Pubfunc.f_appItemToList(r.SubTableName + "." + fk + " as " + fk, ref dftDescFlds);
+                        }
+                    }
 
-                    // When the sub-table is not registered, dftDescFlds keeps the previous
-                    // relation's value or stays empty.
+                    // When the sub-table is not registered, its fk fields are listed instead.
                     flds = dftDescFlds.Split(',');
                     allFldsOfTable = "";
                     for (int i = 0; i < flds.Length; i++)
@@ -2107,6 +2115,17 @@ public  abstract  class BOSet: BaseDBOperator
             _GetMainPrepare(ref fromPart, ref where, ref arrW, ref _u1);
 
             where = _sqlWherePkEqFk(tname, where, true);
+
+            // By pk, only the children of the given main record are fetched; index -1 keeps the
+            // join conditions alone.
+            if (byPk && mainRecIndex >= 0)
+            {
+                string pkWhere = m_oMainTable.GetWherePartByPk(ref arrW, EnumFldPrefix.viewName, false, mainRecIndex, false, false);
+                if (!string.IsNullOrEmpty(pkWhere))
+                {
+                    Pubfunc.f_appItemToList(pkWhere, ref where, " and ");
+                }
+            }
 
             string flds = t.FldNames(EnumFldPrefix.viewName, false, false, false, false, "", false, false, false, false, false, true);
             string subFrom = _FromPartOfMainAndSub(t, true, true);
