@@ -60,8 +60,8 @@ UIntPtr hKey, string lpSubKey, UInt32 ulOptions, int samDesired, out IntPtr phkR
             string instanceNames = Get64BitRegistryKey(cstParentKeyName, cstSqlRegKey, cstKeyName);
             if (string.IsNullOrEmpty(instanceNames))
                 return allInstanceNames;
-            // The multi-string value comes back as names separated by NUL characters, and the
-            // buffer is padded with NULs, so empty entries are skipped.
+            // The multi-string value comes back as names separated by NUL characters, so empty
+            // entries are skipped.
             string[] ary = instanceNames.Split(new char[] { '\0' });
             string newInstances;
             int i;
@@ -71,6 +71,8 @@ UIntPtr hKey, string lpSubKey, UInt32 ulOptions, int samDesired, out IntPtr phkR
                 if (!string.IsNullOrEmpty(ary[i]))
                     Pubfunc.f_appItemToList(ary[i], ref newInstances, ",", false);
             }
+            if (string.IsNullOrEmpty(newInstances))
+                return allInstanceNames;
             allInstanceNames = newInstances.Split(new char[] { ',' });
         }
         else
@@ -131,24 +133,26 @@ UIntPtr hKey, string lpSubKey, UInt32 ulOptions, int samDesired, out IntPtr phkR
             UIntPtr keyType = TransferKeyName(parentKeyName);
             IntPtr open = IntPtr.Zero;
             IntPtr aaa = IntPtr.Zero;
-            // The value is read into a buffer of 1024 chars; the string returned always has that
-            // length, with the unused part filled with NULs.
+            // The value is read into a buffer of 1024 chars; only the part written is returned,
+            // without trailing NULs.
             char[] data = new char[1024];
+            string result = "";
             uint size = 1024;
             uint type = 0;
-            // Each native call's return code is ignored; when the key or the value is missing, the
-            // result is a string of NULs that is not empty.
+            // The query's return code decides the result; when the key or the value is missing, the
+            // result is an empty string.
             if (modReg.Wow64DisableWow64FsRedirection(ref aaa))
             {
                 modReg.RegOpenKeyEx(keyType, subKeyName, 0, fullDesired, out open);
                 modReg.RegDisableReflectionKey(open);
-                modReg.RegQueryValueEx(open, keyName, 0, out type, data, ref size);
+                if (modReg.RegQueryValueEx(open, keyName, 0, out type, data, ref size) == 0)
+                    result = new string(data, 0, Math.Min(data.Length, (int)(size / 2))).TrimEnd('\0');
                 modReg.RegEnableReflectionKey(open);
             }
             // Always called, so the file system redirection state is restored even when disabling
             // it failed.
             modReg.Wow64RevertWow64FsRedirection(aaa);
-            return new string(data);
+            return result;
         }
         catch (Exception ex)
         {
