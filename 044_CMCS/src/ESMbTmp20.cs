@@ -110,8 +110,8 @@ public class ESMbTmp20 : BOSet
                 m_err.SetError(ssProcName, CESEnum_ErrType.Customed);
                 return false;
             }
-            string sids = "";
-            // For None the id list stays empty, so GetAll receives no page or table item ids.
+            string sids = rs.get_fieldsText("ScIds");
+            // For None only the item set's ids are kept, so GetAll receives no page or table item ids.
             if (scenarioType != Enum_ScenarioType.None)
             {
                 //把ItemId集合strSid1和页面rtId挂在的集合strSid2合并；得到一个文书表单元素Itemid集合
@@ -157,6 +157,7 @@ public class ESMbTmp20 : BOSet
         catch (Exception exp)
         {
             ErrInfo.SetError(exp.Message, CESEnum_ErrType.Customed);
+            return false;
         }
         return true;
 
