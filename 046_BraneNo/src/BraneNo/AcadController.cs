@@ -467,7 +467,7 @@ namespace BraneNo
         {
             bool bRet = true;
 
-            m_objCaxComponent.GetType().InvokeMember(
+            bRet = (bool)m_objCaxComponent.GetType().InvokeMember(
                 @"SaveFile",
                 BindingFlags.InvokeMethod,
                 null,
@@ -500,7 +500,7 @@ namespace BraneNo
         {
             bool bRet = true;
 
-            m_objCaxComponent.GetType().InvokeMember(
+            bRet = (bool)m_objCaxComponent.GetType().InvokeMember(
                 @"CloseFile",
                 BindingFlags.InvokeMethod,
                 null,
