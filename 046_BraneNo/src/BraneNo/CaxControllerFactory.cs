@@ -43,9 +43,9 @@ namespace BraneNo
         //定义事件触发函数
         private static void OnCaxEventSrcClickMenu(string handleOfCaxApp, string filePathName, string menuClicked)
         {
-            // Raising an event with no subscribers throws NullReferenceException, because the
-            // handler field is invoked without a null check.
-            m_oClickMenuManipulationHandler(handleOfCaxApp, filePathName, menuClicked);
+            // Raising an event with no subscribers does nothing, because the
+            // handler field is invoked only when it is not null.
+            m_oClickMenuManipulationHandler?.Invoke(handleOfCaxApp, filePathName, menuClicked);
         }
 
         //定义事件函数
@@ -60,7 +60,7 @@ namespace BraneNo
         private static void OnCaxEventSrcAppQuit(string handleOfCaxApp)
         {
             Logger.LogDebug("OnCaxEventSrcAppQuit", LOG_FILE, true, "");
-            m_oAppQuitManipulationHandler(handleOfCaxApp);
+            m_oAppQuitManipulationHandler?.Invoke(handleOfCaxApp);
         }
 
         //定义事件函数
@@ -74,7 +74,7 @@ namespace BraneNo
         //定义事件触发函数
         private static void OnCaxEventSrcFileNew(string handleOfCaxApp)
         {
-            m_oFileNewManipulationHandler(handleOfCaxApp);
+            m_oFileNewManipulationHandler?.Invoke(handleOfCaxApp);
         }
 
         //定义事件函数
@@ -89,7 +89,7 @@ namespace BraneNo
         private static void OnCaxEventSrcFileOpen(string handleOfCaxApp, string filePathName)
         {
             Logger.LogDebug("OnCaxEventSrcFileOpen", LOG_FILE, true, "");
-            m_oFileOpenManipulationHandler(handleOfCaxApp, filePathName);
+            m_oFileOpenManipulationHandler?.Invoke(handleOfCaxApp, filePathName);
         }
 
         /// <summary>
