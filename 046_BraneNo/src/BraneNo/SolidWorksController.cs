@@ -222,6 +222,7 @@ namespace BraneNo
 			    if (m_caxApplication != null)
 				{
 					Marshal.FinalReleaseComObject(m_caxApplication);
+					m_caxApplication = null;
 				}
 				return false;
 			}
