@@ -59,11 +59,11 @@ namespace EsWeb
             }
 
             var sb = new StringBuilder();
-            // A new Random per call is seeded from the clock, so calls made close together may
-            // repeat codes; pass a shared instance to avoid that.
+            // A new Random per call gets a seed of its own, so calls made close together don't
+            // repeat codes.
             if (random == null)
             {
-                random = new Random();
+                random = new Random(Guid.NewGuid().GetHashCode());
             }
 
             // Each exclude removes only its first match; values not in the pool are ignored, and

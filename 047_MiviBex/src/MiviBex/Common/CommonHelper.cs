@@ -95,7 +95,7 @@ namespace MiviBex.Common
             var sb = new StringBuilder();
             if (random == null)
             {
-                random = new Random();
+                random = new Random(Guid.NewGuid().GetHashCode());
             }
 
             if (excludes != null)
@@ -811,9 +811,9 @@ namespace MiviBex.Common
             {
                 n = Convert.ToInt32(start.DayOfWeek.ToString("D"));
             }
-            if (n == 7)
+            if (n == 0)
             {
-                n = 0;
+                n = 7;
             }
             //如果是第一周
             if (index == 1)
@@ -1167,7 +1167,7 @@ namespace MiviBex.Common
                             //个位为0
                             if (i == 0 || i == 4 || i == 8)
                             {
-                                if (strTemp.Length > 8 && i == 4)
+                                if (NumStr.Length > 8 && i == 4 && NumStr.Substring(4, 4) == "0000")
                                 {
                                     continue;
                                 }
@@ -1452,11 +1452,13 @@ namespace MiviBex.Common
                 matchs = matchs.NextMatch();
             }
 
+            tempHtml = scriptCompile.Replace(tempHtml, "");//去除脚本标签
+
             matchs = srcCompile.Match(tempHtml);//事件属性
             while (matchs.Success)
             {
                 lowerHtml = matchs.Groups[0].Value;
-                lowerHtml = srcCompile.Replace(lowerHtml, pattenStr);
+                lowerHtml = srcCompile.Replace(lowerHtml, "$1$+");
                 tempHtml = tempHtml.Replace(matchs.Groups[0].Value, lowerHtml);
                 matchs = matchs.NextMatch();
             }
