@@ -25,7 +25,10 @@ namespace MiviBex.Common
         public static void AddCookie(string cookieName, string val, int minute, string domain = "/")
         {
             HttpCookie cookie = new HttpCookie(cookieName);
-            cookie.Domain = domain;
+            if (!string.IsNullOrEmpty(domain) && domain != "/")
+            {
+                cookie.Domain = domain;
+            }
             // URL-encoding lets separators such as ';' and ',' and non-ASCII text survive the
             // round trip; GetCookie decodes the value.
             cookie.Value = HttpUtility.UrlEncode(val); ;
