@@ -310,7 +310,7 @@ namespace MiviBex.Common
         public static Dapper.SqlMapper.GridReader QueryMultiple(string sql, string dbName, object param = null, IDbTransaction transaction = null, int? commandTimeout = default(int?), CommandType? commandType = default(CommandType?))
         {
             if (string.IsNullOrWhiteSpace(dbName)) return null;
-            using (var conn = DBFactory.CreateConnection(dbName))
+            var conn = DBFactory.CreateConnection(dbName);
             {
                 start();
                 Dapper.SqlMapper.GridReader result = SqlMapper.QueryMultiple(conn, sql, param, transaction, commandTimeout, commandType);
@@ -363,6 +363,7 @@ namespace MiviBex.Common
             int orderByIndex = sql.LastIndexOf("order by");
             string querypage = orderByIndex > fromIndex ? sql.Substring(fromIndex, orderByIndex - fromIndex) : sql.Substring(fromIndex);
             string subQuery = string.Format("select count(*) {0}", querypage);
+            if (orderByIndex > fromIndex) sql = sql.Substring(0, orderByIndex);
 
             string sqlPage = string.Format(@"select A.* from (select row_number() over (order by {0}) as rowNumber, * from ({1}) Tb) A 
                                                     where rowNumber > {2} and rowNumber <={3}", orderBy, sql, (pageIndex - 1) * pageSize, (pageSize * pageIndex));
