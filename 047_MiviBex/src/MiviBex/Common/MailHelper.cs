@@ -141,6 +141,7 @@ namespace MiviBex.Common
             catch (Exception e)
             {
                 LogHelper.Error("Send Email to " + to + "  raise a error. error message is " + subject + "  .error body is " + body + "  .", e);
+                return false;
             }
 
             return true;
