@@ -331,7 +331,7 @@ namespace MiviBex.Common
                     }
                 else
                     {
-                    req.ContentType = "application/x-www-form-urlencoded; encoding='utf-8'";
+                    req.ContentType = "application/json; charset=utf-8";
                     }
                 req.Timeout = TimeOut;
                 var bs = utf8.GetBytes(@params);
