@@ -85,6 +85,8 @@ namespace Spire.Pdf.Graphics
         PdfImage(XImage image) { Image = image; }
 
         public static PdfImage FromStream(Stream stream) { return new PdfImage(XImage.FromStream(stream)); }
+        public int Width { get { return Image.PixelWidth; } }
+        public int Height { get { return Image.PixelHeight; } }
     }
 
     public class PdfCanvas

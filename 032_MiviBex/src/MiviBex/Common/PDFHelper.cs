@@ -14,8 +14,11 @@ namespace MiviBex.Common
             if (picArr != null)
             {
                 PdfDocument doc = new PdfDocument();
+                PdfImage image = PdfImage.FromStream(new MemoryStream(picArr));
+                if (width == 0) width = image.Width;
+                if (height == 0) height = image.Height;
                 PdfPageBase page = doc.Pages.Add(new SizeF(width + 100, height + 100));
-                page.Canvas.DrawImage(PdfImage.FromStream(new MemoryStream(picArr)), 0, 0, width, height);
+                page.Canvas.DrawImage(image, 0, 0, width, height);
 
                 doc.SaveToFile(file);
                 doc.Close();
