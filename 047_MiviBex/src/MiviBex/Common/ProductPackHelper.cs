@@ -52,12 +52,12 @@ namespace MiviBex.Common
 
         static ProductPackHelper()
         {
-            neatRsa = new RSACryptoServiceProvider(512);
+            neatRsa = new RSACryptoServiceProvider(2048);
         }
 
         public static string Init()
         {
-            neatRsa = new RSACryptoServiceProvider(512);
+            neatRsa = new RSACryptoServiceProvider(2048);
             return neatRsa.ToXmlString(false);
         }
 
@@ -69,7 +69,7 @@ namespace MiviBex.Common
         public static SignModel GetFileSign(string filePath,bool rsa=true)
         {
             SignModel sm = null;
-            using (FileStream fs = new FileStream(filePath, FileMode.OpenOrCreate, FileAccess.Read))
+            using (FileStream fs = new FileStream(filePath, FileMode.Open, FileAccess.Read))
             {
                 byte[] bytes = new byte[1024];
                 List<byte> fileBytes = null;
@@ -89,6 +89,10 @@ namespace MiviBex.Common
                         fileBytes.AddRange(bytes);
                     }
                     fileBytes = new List<byte>(Encoding.UTF8.GetBytes(EncryptHelper.MD5(fileBytes.ToArray())));
+                }
+                if (fileBytes == null)
+                {
+                    fileBytes = new List<byte>(Encoding.UTF8.GetBytes(EncryptHelper.MD5(new byte[0])));
                 }
                 if (fileBytes != null)
                 {
@@ -135,7 +139,7 @@ namespace MiviBex.Common
             string[] fileList = FileHelper.GetFiles(dir, null, true);
             if (fileList != null)
             {
-                fileList = fileList.Where(b => !b.Contains("Certificate")).ToArray();
+                fileList = fileList.Where(b => !b.Contains(dir + @"Certification\")).ToArray();
              }
 
             SignFileInfo fileHashInfo = new SignFileInfo();
