@@ -258,6 +258,10 @@ namespace MiviBex.Common
             {
                 using (var client = RedisManager.GetClient(true))
                 {
+                    if (value is System.Data.DataTable || value is DataSet)
+                    {
+                        return client.Replace<byte[]>(key, SetBytesFromT(value), expiresAt ?? GetExpireTime());
+                    }
                     if (expiresAt.HasValue)
                     {
                         return client.Replace(key, value, expiresAt.Value);

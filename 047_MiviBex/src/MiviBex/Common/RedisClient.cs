@@ -267,6 +267,10 @@ namespace MiviBex.Common
             {
                 using (var client = RedisManager.GetClient(true))
                 {
+                    if (value is DataTable || value is DataSet)
+                    {
+                        return client.Replace<byte[]>(key, SetBytesFromT(value), expiresAt ?? GetExpiredDt());
+                    }
                     if (expiresAt != null)
                     {
                         return client.Replace<T>(key, value, expiresAt.Value);
