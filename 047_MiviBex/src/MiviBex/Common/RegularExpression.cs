@@ -13,7 +13,7 @@ namespace MiviBex.Common
         /// <summary>
         /// 移动电话
         /// </summary>
-        public static string MobilePhoneNumber = @"^(13|15|17|18|14)\d{9}|14$";
+        public static string MobilePhoneNumber = @"^(13|15|17|18|14)\d{9}$";
 
         /// <summary>
         /// 身份证
