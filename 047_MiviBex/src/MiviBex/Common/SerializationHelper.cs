@@ -10,7 +10,7 @@ namespace MiviBex.Common
 {
     public class SerializationHelper
     {
-        private static Dictionary<int, XmlSerializer> _xmlSerializers = new Dictionary<int, XmlSerializer>();
+        private static Dictionary<Type, XmlSerializer> _xmlSerializers = new Dictionary<Type, XmlSerializer>();
 
         private SerializationHelper()
         {
@@ -18,12 +18,18 @@ namespace MiviBex.Common
 
         public static XmlSerializer GetSerializer(Type t)
         {
-            // Serializers are cached by the type's hash code and reused, because constructing an
+            // Serializers are cached by type and reused, because constructing an
             // XmlSerializer is costly.
-            int key = t.GetHashCode();
-            if (!_xmlSerializers.ContainsKey(key))
-                _xmlSerializers.Add(key, new XmlSerializer(t));
-            return _xmlSerializers[key];
+            lock (_xmlSerializers)
+            {
+                XmlSerializer xs;
+                if (!_xmlSerializers.TryGetValue(t, out xs))
+                {
+                    xs = new XmlSerializer(t);
+                    _xmlSerializers.Add(t, xs);
+                }
+                return xs;
+            }
         }
 
         /// <summary>
