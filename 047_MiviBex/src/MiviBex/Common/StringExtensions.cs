@@ -353,7 +353,7 @@ namespace MiviBex.Common
 		public static string FilterInvalidChar(this string fileName)
 		{
 			//第一步过滤掉大部字符
-			fileName = fileName.Replace("/", "").Replace("\\", "").Replace(">", "＞").Replace("|", "").Replace(",", "，");
+			fileName = fileName.Replace("/", "").Replace("\\", "").Replace(">", "＞").Replace("<", "＜").Replace("|", "").Replace("*", "").Replace("\"", "").Replace(",", "，");
 			//第二步过滤剩余字符
 			fileName = fileName.Replace(":", "：").Replace("?", "？").Replace("\r", "").Replace("\n", "");
 			return fileName;
