@@ -379,6 +379,10 @@ namespace MiviBex.Common {
             var regexIframe = new Regex(@"(<iframe[^>]*?>.*?)</iframe>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
             var regexObject = new Regex(@"(<object[^>]*?>.*?)</object>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
 
+            tem = regexScript.Replace(tem, "");
+            tem = regexIframe.Replace(tem, "");
+            tem = regexObject.Replace(tem, "");
+
             Match m = regexHref.Match(tem);
             while (m.Success)
             {
@@ -775,10 +779,15 @@ namespace MiviBex.Common {
             string[] dic = { "update", "left(", "length(", "upper(", "substring(", "substr(", "user", "count(", "drop", "script", "iframe", "asc(", "mid(", "char(", "xp_", "exec", "and", "or", "execute", "insert", "select", "delete", "join", "declare", "master.", "+", ",", "like'", "create", "table", "from", "grant", "use", "group_concat", "column_name", "information_schema.columns", "table_schema" };
 
             RegexOptions ops = RegexOptions.IgnoreCase;
-            foreach (var word in dic)
+            string previous;
+            do
             {
-                source = Regex.Replace(source, Regex.Escape(word), "", ops);
-            }
+                previous = source;
+                foreach (var word in dic)
+                {
+                    source = Regex.Replace(source, Regex.Escape(word), "", ops);
+                }
+            } while (previous != source);
 
             return source;
         }
@@ -805,6 +814,10 @@ namespace MiviBex.Common {
             var regexIframe = new Regex(@"(<iframe[^>]*?>.*?)</iframe>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
             var regexObject = new Regex(@"(<object[^>]*?>.*?)</object>", RegexOptions.IgnoreCase | RegexOptions.Compiled);
             var innerAttrsEventReg = new Regex(@"([\s""'])(on\w+)\s*=\s*(?:""([^""]+)""|'([^']+)'|([^\s>]+))", RegexOptions.IgnoreCase | RegexOptions.Compiled);
+
+            tem = regexScript.Replace(tem, "");
+            tem = regexIframe.Replace(tem, "");
+            tem = regexObject.Replace(tem, "");
 
             Match m = regexHref.Match(tem);
             while (m.Success)
@@ -922,9 +935,18 @@ namespace MiviBex.Common {
                 return "";
             }
 
-            int i = str.IndexOf(startStr, 0) + startStr.Length;//截取开始位置
+            int i = str.IndexOf(startStr, 0);//截取开始位置
+            if (i < 0)
+            {
+                return "";
+            }
+            i += startStr.Length;
 
             int j = str.IndexOf(endStr, i);//截取结束位置
+            if (j < 0)
+            {
+                return "";
+            }
 
             return str.Substring(i, j - i); //截取指定字符
 
