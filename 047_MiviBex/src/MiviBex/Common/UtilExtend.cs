@@ -112,6 +112,10 @@ namespace MiviBex.Common
 			// This looks up a field on System.Int32, not on an enum type, so field is null for
 			// ordinary values.
 			FieldInfo field = enumValue.GetType().GetField(str);
+			if (field == null)
+			{
+				return str;
+			}
 			object[] objs = field.GetCustomAttributes(typeof(DescriptionAttribute), false);
 			if (objs == null || objs.Length == 0)
 			{
