@@ -91,6 +91,8 @@ namespace MiviBex.Common
                     Next(height) + 10, Next(-100, 100), Next(-200, 200));
             }
             //6,生成字体图形
+            lock (tempbmp)
+            {
             Graphics gtemp = Graphics.FromImage(tempbmp);
             float InValue = -18;
             for (i = 0; i < code.Length; i++)
@@ -115,6 +117,7 @@ namespace MiviBex.Common
             brush.Dispose();
             g.Dispose();
             gtemp.Dispose();
+            }
 
             imageInfo.Image = bitmap;
             return imageInfo;
@@ -138,7 +141,8 @@ namespace MiviBex.Common
                 }
                 else
                 {
-                    rand = Next(9);
+                    // Indexes 19..26 hold the digits 2..9.
+                    rand = Next(19, 26);
                 }
                 authstr.Append(vcodechars[rand]);
             }
