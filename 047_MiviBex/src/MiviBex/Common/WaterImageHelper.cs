@@ -37,7 +37,7 @@ namespace MiviBex.Common
             // An empty path or an alpha of 0 returns at once, before any file check or drawing.
             if (sourceName == string.Empty || waterName == string.Empty || alpha == 0)
             {
-                return sourceName + "." + ImageFormat.ToString().ToLower();
+                return sourceName;
             }
             if (!File.Exists(sourceName))
             {
@@ -205,7 +205,7 @@ namespace MiviBex.Common
             phWidth = sourcebmp.Width;
             phHeight = sourcebmp.Height;
 
-            Bitmap newBitmap = new Bitmap(phWidth, phHeight, sourcebmp.PixelFormat);
+            Bitmap newBitmap = new Bitmap(phWidth, phHeight, (sourcebmp.PixelFormat & PixelFormat.Indexed) != 0 ? PixelFormat.Format32bppArgb : sourcebmp.PixelFormat);
             newBitmap.SetResolution(sourcebmp.HorizontalResolution, sourcebmp.VerticalResolution);
             Graphics newGraphic = Graphics.FromImage(newBitmap);
 
@@ -262,7 +262,7 @@ namespace MiviBex.Common
                     yPosOfWm = phHeight - yPixlesFromBottom - ImageBorder;
                     break;
                 case ImagePosition.RightTop:
-                    xPosOfWm = phWidth / 2 + xCenterOfImg / 2;
+                    xPosOfWm = phWidth - xCenterOfImg / 2 - ImageBorder;
                     yPosOfWm = yPixlesFromBottom / 2 + ImageBorder;
                     break;
                 case ImagePosition.LeftTop:
