@@ -15,6 +15,7 @@ namespace MiviBex.Common
         private string _Url = "";
         private int _BrowserWidth = 0, _BrowserHeight = 0, _ThumbnailWidth = 0, _ThumbnailHeight = 0;
         private string _file1 = "";
+        private Exception _RenderError = null;
 
         public static void GetWebSiteThumbnail(string Url, int BrowserWidth, int BrowserHeight, int ThumbnailWidth, int ThumbnailHeight, string file1)
         {
@@ -42,6 +43,8 @@ namespace MiviBex.Common
             m_thread.SetApartmentState(ApartmentState.STA);
             m_thread.Start();
             m_thread.Join();
+            if (_RenderError != null)
+                throw new InvalidOperationException("Snapshot rendering failed.", _RenderError);
 
             return _ThumbnailImage;
         }
@@ -52,6 +55,8 @@ namespace MiviBex.Common
             // once loading ends.
             int width = 1280, height = 2048;
             WebBrowser _WebBrowser = new WebBrowser();
+            try
+            {
             _WebBrowser.Width = width;
             _WebBrowser.Height = height;
             _WebBrowser.ScrollBarsEnabled = true;
@@ -89,7 +94,15 @@ namespace MiviBex.Common
                 }
                 Application.DoEvents();
             }
-            _WebBrowser.Dispose();
+            }
+            catch (Exception ex)
+            {
+                _RenderError = ex;
+            }
+            finally
+            {
+                _WebBrowser.Dispose();
+            }
         }
 
         private void _WebBrowser_DocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)
