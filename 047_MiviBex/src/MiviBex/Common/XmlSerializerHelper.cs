@@ -76,11 +76,15 @@ namespace MiviBex.Common
             using (var ms = new MemoryStream())
             {
                 var serializer = new XmlSerializer(obj.GetType());
-                // The byte encoding is chosen by the serializer. The encoding argument only
-                // decodes those bytes and does not change what was written.
-                serializer.Serialize(ms, obj);
-                ms.Position = 0;
-                return encoding.GetString(ms.ToArray());
+                // The bytes are written and read back with the same encoding argument; the reader
+                // drops the byte order mark that the writer puts first.
+                using (var writer = new StreamWriter(ms, encoding))
+                {
+                    serializer.Serialize(writer, obj);
+                    writer.Flush();
+                    ms.Position = 0;
+                    return new StreamReader(ms, encoding).ReadToEnd();
+                }
             }
         }
     }
