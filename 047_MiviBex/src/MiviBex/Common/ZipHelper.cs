@@ -201,11 +201,11 @@ namespace MiviBex.Common
                 }
                 if (fileName != String.Empty)
                 {
-                    // The first entry with a compressed size of 0 ends extraction, and entries
-                    // after it are not read.
-                    if (theEntry.CompressedSize == 0)    //空文件夹
+                    // Directory entries are skipped. Zero-length files are extracted like any
+                    // other entry.
+                    if (theEntry.IsDirectory)    //空文件夹
                     {
-                        break;
+                        continue;
                     }
                     // Entries whose resolved path lands outside the target folder, such as
                     // "..\x.txt", are skipped.
@@ -300,7 +300,9 @@ namespace MiviBex.Common
         /// <param name="compressLevel">压缩级别(压缩率与效率成正比)</param>
         public void ZipFileFromDirectory(string rootPath, string destinationPath, int compressLevel)
         {
-            // Fills the instance lists. They are cleared after use so the next call starts empty.
+            // Fills the instance lists. They are cleared before and after use so each call starts empty.
+            this.m_allFiles.Clear();
+            this.m_allDirectories.Clear();
             this.GetAllFolderOrFilesUnderDirectory(rootPath);
             // Entry names are file paths with rootPath plus "\" removed. Example: root C:\r and
             // file C:\r\sub\a.txt give "sub\a.txt". If rootPath already ends with a separator,
