@@ -20,8 +20,9 @@ public static class TypeExtensions
             }
             catch (ReflectionTypeLoadException e)
             {
-                // On a partial load failure, e.Types holds null where a type failed to load.
-                types = e.Types;
+                // On a partial load failure, e.Types holds null where a type failed to load; the
+                // loaded types are filtered the same way.
+                types = e.Types.Where(type => type != null && type.IsPublic && type.IsVisible).ToList();
             }
         }
 

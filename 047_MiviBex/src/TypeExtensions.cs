@@ -26,9 +26,8 @@ public static class TypeExtensions
             }
             catch (ReflectionTypeLoadException e)
             {
-                // When some types fail to load, the partial array is returned unfiltered and may
-                // contain nulls and non-public types.
-                types = e.Types;
+                // When some types fail to load, the partial array is filtered the same way.
+                types = e.Types.Where(p => p != null && p.IsPublic && p.IsVisible).ToList();
             }
 
         // A null assembly gives an empty sequence rather than null.
