@@ -60,9 +60,10 @@ namespace GalteNia
             catch (Exception oErr)
             {
                 modLogFile.WriteLog_("启动服务错误：" + oErr.Message);
-                // Disposes a partly started agent and closes the log; the exception is not
-                // rethrown, so the service still reports as running.
+                // Disposes a partly started agent and closes the log; the exception is
+                // rethrown, so the service manager sees the start as failed.
                 ServiceStop();
+                throw;
             }
         }
 
