@@ -50,10 +50,10 @@ public class NFSServerIni : IniHelper
         IniWrite("server", "port_cmd", CmdPort.ToString());
         IniWrite("server", "port_data", DataPort.ToString());
         IniWrite("fixed_es_server", "enabled", EsServerFixed ? ("1") : ("0"));
-        IniWrite("fixed_es_server", "ip", FixedEsServerIP);
+        IniWrite("server", "ip", FixedEsServerIP);
         IniWrite("server", "port", FixedEsServerPort.ToString());
-        IniWrite("server", "safe_es_server_list", SafeEsServerList);
-        IniWrite("queue_manager", "authentication", UseWindowsAuthentication ? ("1") : ("0"));
+        IniWrite("queue_manager", "safe_es_server_list", SafeEsServerList);
+        IniWrite("server", "authentication", UseWindowsAuthentication ? ("1") : ("0"));
         IniWrite("server", "iptranslist", IpTransList);
     }
 }
