@@ -149,7 +149,7 @@ public static partial class Pubfunc
         else {
             text1 = text1.PadRight(11, '0');
         }
-        text1 = text1 + new Random().Next(0, 9999).ToString().PadLeft(4, '0');
+        text1 = text1 + new Random(Guid.NewGuid().GetHashCode()).Next(0, 9999).ToString().PadLeft(4, '0');
         return text1;
     }
     
@@ -1115,6 +1115,7 @@ public static partial class Pubfunc
             process1.StartInfo.RedirectStandardError = true;
             process1.StartInfo.CreateNoWindow = hide;
             process1.Start();
+            process1.BeginErrorReadLine();
             StreamWriter writer1 = process1.StandardInput;
             writer1.AutoFlush = true;
             // "&exit" makes cmd.exe quit after the command. Without it, ReadToEnd would wait
@@ -1152,6 +1153,7 @@ public static partial class Pubfunc
             process1.StartInfo.CreateNoWindow = hide;
             process1.StartInfo.Arguments = args;
             process1.Start();
+            process1.BeginErrorReadLine();
             // Output is read before WaitForExit, for the same pipe reason as the cmd.exe overload.
             result = process1.StandardOutput.ReadToEnd();
             process1.WaitForExit();
@@ -1340,7 +1342,7 @@ public static partial class Pubfunc
         string result = "";
         int filenum = 0;
         //判断名称后的拓展名是否为指定类型，是则名称不带版本号
-        if (".prt|.asm|.DRW".Contains(fileName.Substring(fileName.Length - 4, 4)))
+        if (".prt|.asm|.DRW|.drw".Contains(fileName.Substring(fileName.Length - 4, 4)))
             chkFileName = fileName;
         else if (fileName.Contains("."))
             chkFileName = fileName.Substring(0, fileName.LastIndexOf("."));
