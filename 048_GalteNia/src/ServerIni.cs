@@ -57,6 +57,7 @@ public class ServerIni: IniHelper
             dbUid = IniRead("database", "dbUid", "");
             dbPwd = IniRead("database", "dbPwd", "");
             dbPwdType = IniRead("database", "dbPwdType", "");
+            db = IniRead("database", "database", "");
 
             fwInterval = IniRead_int("advanced", "fwinterval", 60);
             fwDisabled = (IniRead_int("advanced", "fwdisabled", 0) == 1);
