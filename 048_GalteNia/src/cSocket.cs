@@ -65,6 +65,7 @@ public class cSocket
     {
         try
         {
+            lock (this.dict)
             foreach (Socket socket in this.dict.Values)
             {
                 if (socket != null)
@@ -91,13 +92,15 @@ public class cSocket
             {
                 Socket socketConnection = socketWatch.Accept();  //等待接收客户端连接
                 string sRemoteEndPoint = socketConnection.RemoteEndPoint.ToString();
-                dict[sRemoteEndPoint] = socketConnection; //把与之通信的Socket也放到dictionary集合中
+                lock (dict)
+                    dict[sRemoteEndPoint] = socketConnection; //把与之通信的Socket也放到dictionary集合中
 
                 //每一个通信 线程 维护一个主程序界面要求的 Socket，监视客户端心跳包发送情况
                 ParameterizedThreadStart ts = new ParameterizedThreadStart(RecMsg);
                 var t = new Thread(ts);
                 t.IsBackground = true;
                 t.Start(socketConnection);
+                lock (dict)
                 if (dictThread.ContainsKey(sRemoteEndPoint))
                 {
                     try
@@ -113,6 +116,7 @@ public class cSocket
                 }
 
                 //获取已经断开的连接和退出的线程，移除
+                lock (dict)
                 {
                     List<string> listThread = new List<string>();
                     foreach (string ipPort in dict.Keys)
@@ -250,7 +254,10 @@ public class cSocket
                 RemoveSocketClient(clientKey, true);
                 return;
             }
-            dict[clientKey].Send(buffer);
+            Socket socket;
+            lock (dict)
+                socket = dict[clientKey];
+            socket.Send(buffer);
         }
         catch (Exception ex)
         {
@@ -266,17 +273,21 @@ public class cSocket
     /// <returns></returns>
     private bool CheckClientExist(string clientKey)
     {
-        if (!dict.ContainsKey(clientKey))
+        lock (dict)
+        {
+            if (!dict.ContainsKey(clientKey))
+                return false;
+            if (dict[clientKey] == null)
+                return false;
+            if (dict[clientKey].Connected) return true;
             return false;
-        if (dict[clientKey] == null)
-            return false;
-        if (dict[clientKey].Connected) return true;
-        return false;
+        }
     }
     public void RemoveSocketClient(string key, bool notify = true)
     {
         try
         {
+            lock (dict)
             try
             {
                 if (dict.ContainsKey(key))
@@ -292,7 +303,7 @@ public class cSocket
                 }
                 if (dictThread.ContainsKey(key))
                 {
-                    if (dictThread[key] != null)
+                    if (dictThread[key] != null && dictThread[key] != Thread.CurrentThread)
                     {
                         dictThread[key].Abort();
                     }
