@@ -90,6 +90,10 @@ public class modService
         ServiceController service = new ServiceController(cstServiceName);
         try
         {
+            if (service.Status == ServiceControllerStatus.StopPending)
+            {
+                service.WaitForStatus(ServiceControllerStatus.Stopped);
+            }
             if (service.Status == ServiceControllerStatus.Stopped)
             {
                 service.Start();
@@ -112,11 +116,12 @@ public class modService
             {
                 if (service.Status != ServiceControllerStatus.Stopped)
                 {
-                    // Stop is sent repeatedly until the status reads StopPending. The loop returns
+                    // Stop is sent repeatedly until the status reads StopPending or Stopped. The loop returns
                     // once stopping has begun and does not wait for Stopped.
                     while (true)
                     {
-                        if (service.Status == ServiceControllerStatus.StopPending)
+                        service.Refresh();
+                        if (service.Status == ServiceControllerStatus.StopPending || service.Status == ServiceControllerStatus.Stopped)
                         {
                             break;
                         }

@@ -94,6 +94,16 @@ namespace System.ServiceProcess
             }
         }
 
+        public void Refresh()
+        {
+            // Status is read afresh each time.
+        }
+
+        public void WaitForStatus(ServiceControllerStatus desiredStatus)
+        {
+            // Start and Stop have already taken effect.
+        }
+
         public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)
         {
             // Start and Stop have already taken effect.
