@@ -64,7 +64,7 @@ public class ESTaskScheRepo : BaseDBOperator
             if (m_firstSchedule == null) return true;
 
             cESParams IParam = new cESParams();
-            IParam.SetInt(0, "Status", m_firstSchedule.sIDSched, false, null);
+            IParam.SetInt(0, "IDSched", m_firstSchedule.sIDSched, false, null);
 
             cESParams OParam = new cESParams();
             OParam.SetInt(0, "Status", 2, false, null);
@@ -111,7 +111,8 @@ public class ESTaskScheRepo : BaseDBOperator
                         strInfo = oBK.TaskName + "执行COMPLETED";
                     }
                 }
-                dt = oBK.Schedule.GetNextTime(dt);
+                if (oBK != null)
+                    dt = oBK.Schedule.GetNextTime(dt);
             }
             else if (m_firstSchedule.taskType == CESEnum_AutoTaskType.AUTO_TASK_AF)
             {
@@ -158,7 +159,8 @@ public class ESTaskScheRepo : BaseDBOperator
                             Pubfunc.f_appItemToList(strRlt, ref wiMsgToServer, "AF", false);
                         }
                     }
-                    dt = oAF.Schedule.GetNextTime(dt);
+                    if (oAF != null)
+                        dt = oAF.Schedule.GetNextTime(dt);
                 }
             }
             else if (m_firstSchedule.taskType == CESEnum_AutoTaskType.AUTO_TASK_REPORT_QRY)
@@ -214,7 +216,7 @@ public class ESTaskScheRepo : BaseDBOperator
 
             IParam.Clear();
             OParam.Clear();
-            IParam.SetInt(0, "Status", m_firstSchedule.sIDSched, false, null);
+            IParam.SetInt(0, "IDSched", m_firstSchedule.sIDSched, false, null);
             // 1 marks success, 2 failure; ErrDesc carries the accumulated message either way.
             OParam.SetInt(0, "Status", isRun ? 1 : 2, false, null);
             OParam.SetText(1, "ErrDesc", strInfo, false, false, null);
