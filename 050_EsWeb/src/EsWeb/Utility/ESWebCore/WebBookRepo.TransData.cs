@@ -185,6 +185,7 @@ namespace EsWeb.Utility.ESWebCore
                 for (int idx = 0; idx < m_oESTabs.Count; idx++)//循环所有数据表，准备拆分要复制的字段
                 {
                     ESRtTable tab = m_oESTabs[idx];
+                    sChgFlds = sChgFldsJZ.Split(',');
                     selFlds = "";
                     strChgFlds = "";
                     tabName = "T" + tab.Id;
