@@ -452,6 +452,7 @@ namespace EsWeb.Utility.ESWebCore
             catch (Exception e)
             {
                 m_err.SetError(-1, mRm.GetString("R84218")+ e.Message, "", CESEnum_ErrType.Customed);
+                return false;
             }
             XmlElement teRoot = xde.DocumentElement;
 

@@ -113,6 +113,7 @@ namespace EsWeb.Utility.ESWebCore
             catch (Exception ex)
             {
                 m_err.SetError(-1, mRm.GetString("R84218") + ex.Message, "", CESEnum_ErrType.NONE);
+                return false;
             }
 
             WebContentRoot = doc.DocumentElement;
