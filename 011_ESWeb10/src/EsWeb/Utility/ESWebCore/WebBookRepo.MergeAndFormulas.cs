@@ -214,7 +214,7 @@ namespace EsWeb.Utility.ESWebCore
                     r1 = i;
                 }
                 // This closes the last run, which the loop never reaches the break for.
-                if (iOldIndex > r1 && eleVal.Length > 0)
+                if (iOldIndex > r1 && !string.IsNullOrEmpty(eleVal))
                 {
                     setMergeCell(shIndex, r1, c1, iOldIndex, c2);
                 }
@@ -264,7 +264,7 @@ namespace EsWeb.Utility.ESWebCore
                     iOldIndex = i;
                     c1 = i;
                 }
-                if (iOldIndex > c1 && eleVal.Length > 0)
+                if (iOldIndex > c1 && !string.IsNullOrEmpty(eleVal))
                 {
                     setMergeCell(shIndex, r1, c1, r2, iOldIndex);
                 }
@@ -365,22 +365,25 @@ namespace EsWeb.Utility.ESWebCore
                     {
                         object oEle = arrData.GetValue(startR, j);
                         string eleVal = oEle == null ? string.Empty : oEle.ToString();
+                        int recRn = Convert.ToInt32(arrData.GetValue(0, j));
+                        if (recRn == 0)
+                            recRn = 1;
                         if (flag == CESEnum_TabStyle.byCol)
                         {
                             // The record position is 1-based from the field's top cell. For
                             // example, position 1 with the field at row 10 writes row 10, and
                             // position 3 writes row 12.
-                            r1 = Convert.ToInt32(arrData.GetValue(0, j)) + f.Rng.r1 - 1;
+                            r1 = recRn + f.Rng.r1 - 1;
                             c1 = f.Rng.c1;
                         }
                         else if (flag == CESEnum_TabStyle.byRow)
                         {
                             r1 = f.Rng.r1;
-                            c1 = Convert.ToInt32(arrData.GetValue(0, j)) + f.Rng.c1 - 1;
+                            c1 = recRn + f.Rng.c1 - 1;
                         }
                         else
                         {
-                            r1 = Convert.ToInt32(arrData.GetValue(0, j)) + f.Rng.r1 - 1;
+                            r1 = recRn + f.Rng.r1 - 1;
                             c1 = Convert.ToInt32(arrData.GetValue(1, j)) + f.Rng.c1 - 1;
                         }
 

@@ -774,7 +774,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 // The loop merges only when the value changes, so the run still open at the end is
                 // closed here.
-                if (endMergedR > startMergedR && val.Length > 0)
+                if (endMergedR > startMergedR && !string.IsNullOrEmpty(val))
                 {
                     setMergeCell(sheetIdx, startMergedR, c1, endMergedR, c2);
                 }
@@ -833,7 +833,7 @@ namespace EsWeb.Utility.ESWebCore
                     endMergedC = cloumn;
                 }
                 //到最右端时，进行对最后相同等列进行合并
-                if (endMergedC > startMergedC && val.Length > 0)
+                if (endMergedC > startMergedC && !string.IsNullOrEmpty(val))
                 {
                     setMergeCell(sheetIdx, r1, startMergedC, r2, endMergedC);
                 }
@@ -926,21 +926,24 @@ namespace EsWeb.Utility.ESWebCore
                         for (int hb = 0; hb < nulLen; hb++)
                         {
                             cVal = oDs.GetValue(i, hb) == null ? string.Empty : oDs.GetValue(i, hb).ToString();
+                            int recRn = Convert.ToInt32(oDs.GetValue(0, hb));
+                            if (recRn == 0)
+                                recRn = 1;
                             if (style == CESEnum_TabStyle.vsRow)
                             {
                                 // Placement follows the saved record number, not the record's
                                 // position: a vsRow field starting at row 4 puts rn 2 on row 5.
-                                sn = Convert.ToInt32(oDs.GetValue(0, hb)) + f.Rng.r1-1;
+                                sn = recRn + f.Rng.r1-1;
                                 xsr = f.Rng.c1;
                             }
                             else if (style == CESEnum_TabStyle.vsCol)
                             {
-                                xsr = Convert.ToInt32(oDs.GetValue(0, hb)) + f.Rng.c1 - 1;
+                                xsr = recRn + f.Rng.c1 - 1;
                                 sn = f.Rng.r1;
                             }
                             else
                             {
-                                sn = Convert.ToInt32(oDs.GetValue(0, hb)) + f.Rng.r1 - 1;
+                                sn = recRn + f.Rng.r1 - 1;
                                 xsr = Convert.ToInt32(oDs.GetValue(1, hb)) + f.Rng.c1 - 1;
                             }
                             var cell = Util.GetCell(oSheet, sn, xsr);
