@@ -40,7 +40,7 @@ namespace EsWeb.Utility.ESWebCore
                     else if (oFld.Parent.Style == CESEnum_TabStyle.Array_c)
                         size = GetCellSize(oFld.sheetId, oFld.Rng.r1, oFld.Rng.c1, oFld.Rng.r2, oFld.Rng.c1);
                     else
-                        size = GetCellSize(oFld.Rng.r1, oFld.Rng.c1, oFld.Rng.r1, oFld.Rng.c1, 0);
+                        size = GetCellSize(oFld.sheetId, oFld.Rng.r1, oFld.Rng.c1, oFld.Rng.r1, oFld.Rng.c1);
                 }
             }
             // Two is taken off each side. Example: the 300 by 300 default gives "F5|298\298".
@@ -480,7 +480,7 @@ namespace EsWeb.Utility.ESWebCore
             {
                 row = r - ConvertHelper.ToInt32(oCell.mergedR);
                 oCell0 = arrTab[row][c - ConvertHelper.ToInt32(oCell.mergedC)];
-                if (String.IsNullOrWhiteSpace(oCell.colSpan))
+                if (String.IsNullOrWhiteSpace(oCell0.colSpan))
                     return false;
             }
 
