@@ -48,7 +48,7 @@ namespace EsWeb.Utility.ESWebCore
                     }
                     using (var rsC = m_oLocalDba.ExecQuery(cmdStr, oPars, null))
                     {
-                        bNull = rsC.get_fieldsInt(0, 0) == 1;
+                        bNull = rsC.get_fieldsInt(0, 0) > 0;
                     }
                 }
 
@@ -287,6 +287,10 @@ namespace EsWeb.Utility.ESWebCore
                 filter.wftId = thisBook.wftId;
             }
             cRuleInsDTs rules = this.GetRulesMail(filter);
+            if (rules == null)
+            {
+                return "";
+            }
 
             ESCasePic casePic = new ESCasePic();
             casePic.Connect(m_conn);

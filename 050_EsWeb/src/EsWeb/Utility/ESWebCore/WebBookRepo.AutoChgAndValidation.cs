@@ -650,8 +650,8 @@ namespace EsWeb.Utility.ESWebCore
                     try
                     {
                         // For pictures and attachments, the field counts as filled only when
-                        // exactly one non-empty linked entry exists.
-                        bNotNull = res.get_fieldsInt(0, 0) == 1;
+                        // at least one non-empty linked entry exists.
+                        bNotNull = res.get_fieldsInt(0, 0) > 0;
                     }
                     finally
                     {
@@ -856,7 +856,7 @@ namespace EsWeb.Utility.ESWebCore
                     m_oSignRcs.Add("F" + item.RtfId.ToString(), item);
                 }
             }
-            if (m_oSignRcs.Count > 0)
+            if (m_oSignRcs != null && m_oSignRcs.Count > 0)
             {
                 cESM objM = new cESM();
                 ESSignRcRepo objSignRc = new ESSignRcRepo();
@@ -954,6 +954,10 @@ namespace EsWeb.Utility.ESWebCore
                 filter.wftId = thisBook.wftId;
             
             cRuleInsDTs createRcRules = GetRulesMail(filter);
+            if (createRcRules == null)
+            {
+                return "";
+            }
             ESCasePic objRc = new ESCasePic();
             objRc.Connect(m_conn, "", "");
             foreach (cRuleInsDT createRc in createRcRules)
