@@ -95,15 +95,12 @@ namespace EsWeb.Utility.ESWebCore
                 //工单数据表的数据
                 f_delLocalTabBykk(tabNames, thisBook.kk, localDba);
                 #endregion
-                
+
+                localDba.CommitTrans();
             }
             catch (Exception e1)
             {
                 localDba.RollbackTrans();
-            }
-            finally
-            {
-                localDba.CommitTrans();
             }
 
             #endregion
@@ -511,7 +508,7 @@ namespace EsWeb.Utility.ESWebCore
 
                 string[] arrKeyVal = arrItem[0].Split('='); //a={1} 或a=1 形式
 
-                int lRtfid = int.Parse(arrKeyVal[1]);
+                int lRtfid = int.Parse(arrKeyVal[1].Trim('{', '}'));
 
                 ESRtTable tab = rtTables.FirstOrDefault(t => t.Fields.Exists(f => f.Id == lRtfid));
 
