@@ -412,11 +412,18 @@ namespace EsWeb.Utility.ESWebCore
                     //日期,必须放上面
                     double iTest = 0;
                     // A purely numeric date is read as an OLE Automation date; for example 41640
-                    // becomes 2014-01-01. This check runs after the time-stripping above.
+                    // becomes 2014-01-01. This check runs after the time-stripping above. Values
+                    // outside the OA range are left as they are.
                     if (double.TryParse(sNewV, out iTest))
                     {
-                        DateTime dt = DateTime.FromOADate(iTest);
-                        sNewV = dt.ToString();
+                        try
+                        {
+                            DateTime dt = DateTime.FromOADate(iTest);
+                            sNewV = dt.ToString();
+                        }
+                        catch (ArgumentException)
+                        {
+                        }
                     }
 
                 }

@@ -616,8 +616,9 @@ namespace EsWeb.Utility.ESWebCore
                     {
                         isLock = Util.ItemExists(lockFlds, fldName, ",");
                     }
-                    // With isUnLock, every field not in lockFlds is marked for unlocking.
-                    bool unLock = isUnLock ? !isLock : false;
+                    // With isUnLock, every field not in lockFlds and with a zero location type is
+                    // marked for unlocking.
+                    bool unLock = isUnLock && !isLock && fld.LocType == 0;
                     if (fld.LocType != 0)
                     {
                         // Fields with a non-zero location type are always locked, whatever

@@ -62,9 +62,9 @@ namespace EsWeb.Utility.ESWebCore
                     }
                     //锁定结束
 
-                    var isUnlock = isUnLock && !doLock;
-                    // isUnlock was taken from lockFlds only. A non-zero LocType forces the lock
-                    // regardless.
+                    var isUnlock = isUnLock && !doLock && f.LocType == 0;
+                    // isUnlock excludes fields in lockFlds and fields with a non-zero LocType. A
+                    // non-zero LocType forces the lock regardless.
                     if (f.LocType != 0)
                     {
                         doLock = true;
@@ -530,10 +530,16 @@ namespace EsWeb.Utility.ESWebCore
                     double dV = 0;
                     // Pure numbers are read as OLE Automation dates. The integer part counts days
                     // and the fraction is the time of day, so x.5 becomes 12:00 of that day.
-                    // Values outside the OA range make FromOADate throw ArgumentException.
+                    // Values outside the OA range are left as they are.
                     if (Double.TryParse(atxt, out dV))
                     {
-                        atxt = DateTime.FromOADate(dV).ToString();
+                        try
+                        {
+                            atxt = DateTime.FromOADate(dV).ToString();
+                        }
+                        catch (ArgumentException)
+                        {
+                        }
                     }
 
                 }
@@ -1025,13 +1031,13 @@ namespace EsWeb.Utility.ESWebCore
             for (var rowIndex = 0; rowIndex <= r2 - r1; rowIndex++)
             {
                 var cr = r1 + rowIndex;
-                if (cr >= ofr.Count) return;
+                if (cr > ofr.Count) return;
                 ofc = cs[cr - 1];
                 for (var colIndex = 0; colIndex <= c2 - c1; colIndex++)
                 {
                     if (rowIndex == 0 && colIndex == 0) continue;
                     var cc = c1 + colIndex;
-                    if (cc >= ofc.Count) break;
+                    if (cc > ofc.Count) break;
                     var cell = Util.GetCell(cs, cr, cc);
                     // Covered cells lose their value, text and spans and record their offset from
                     // the main cell. A cell two rows down and one column right gets mergedR "2"
