@@ -217,7 +217,7 @@ namespace EsWeb.Utility.ESWebCore
             var img = new Bitmap(width, height);
 
             // left/top start at the far edge and right/bottom at 0, so the first drawn item sets
-            // the real bounds. If nothing is drawn, the crop below gets a negative width.
+            // the real bounds. If nothing is drawn, the crop below keeps the whole image.
             int left = width, right = 0;
             int top = height, bottom = 0;
             //正式分配内存，长这么大点地方够了吧
@@ -407,6 +407,10 @@ namespace EsWeb.Utility.ESWebCore
             // Crops to the painted bounds plus one pixel, since right and bottom are inclusive. It
             // then adds a 20-pixel white margin on every side, so the result is 40 pixels larger
             // each way.
+            if (right < left || bottom < top)
+            {
+                left = 0; right = width - 1; top = 0; bottom = height - 1;
+            }
             width = right - left + 1;
             height = bottom - top + 1;
             var result = new Bitmap(width + 40, height + 40);

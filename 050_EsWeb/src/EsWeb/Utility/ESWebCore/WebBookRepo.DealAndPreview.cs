@@ -700,6 +700,10 @@ namespace EsWeb.Utility.ESWebCore
       g.Flush();
       g.Dispose();
 
+      if (right < left || bottom < top)
+      {
+        left = 0; right = width - 1; top = 0; bottom = height - 1;
+      }
       width = right - left + 1;
       height = bottom - top + 1;
       // Adds 20 pixels of white on every side of the cropped area.
