@@ -1231,12 +1231,9 @@ namespace ESCalCln10
                 }
 
                 //替换Excel字母或数字地址
-                foreach (string oldvalue in newCollection.Keys)
-                {
-                    // Plain string replacement changes every occurrence of the old address text,
-                    // including inside longer tokens that contain it.
-                    formula = formula.Replace(oldvalue, newCollection[oldvalue]);
-                }
+                // Each whole address token is replaced once, so a shorter address is never
+                // changed inside a longer one.
+                formula = m_oRegexExcelAddress.Replace(formula, mt => newCollection.ContainsKey(mt.Value) ? newCollection[mt.Value] : mt.Value);
 
                 return formula;
             }
@@ -1666,7 +1663,7 @@ namespace ESCalCln10
             fileName = "./" + fileName;
             // This HYPERLINK formula makes the cell a formula cell. The cell value set afterwards
             // by ProcOneCell_ is ignored for it.
-            cell.SetCellFormula("HYPERLINK(\"" + fileName + "\",\"" + txt + "\")");
+            cell.SetCellFormula("HYPERLINK(\"" + fileName.Replace("\"", "\"\"") + "\",\"" + (txt ?? "").Replace("\"", "\"\"") + "\")");
 
             ICellStyle cf = cell.Sheet.Workbook.CreateCellStyle();
             cf.CloneStyleFrom(cell.CellStyle);
@@ -1679,8 +1676,8 @@ namespace ESCalCln10
         }
 
         /// <summary>
-        /// Turns the cell text into a hyperlink to v. The blue underlined font is set on the cell's
-        /// existing style object.
+        /// Turns the cell text into a hyperlink to v. The blue underlined font is set on a copy of
+        /// the cell's style.
         /// </summary>
         private void ProcOneCell_Url(ICell cell, string v)
         {
@@ -1692,11 +1689,12 @@ namespace ESCalCln10
             }
             else
             {
-                XSSFHyperlink h = new XSSFHyperlink(HyperlinkType.Unknown);
+                XSSFHyperlink h = new XSSFHyperlink(HyperlinkType.Url);
                 h.Address = v;
                 cell.Hyperlink = h;
             }
-            ICellStyle cf = cell.CellStyle;
+            ICellStyle cf = cell.Sheet.Workbook.CreateCellStyle();
+            cf.CloneStyleFrom(cell.CellStyle);
             IFont ff = cf.GetFont(m_oBook);
             IFont tf = CopyFont(ff);
             tf.Color = IndexedColors.Blue.Index;
@@ -2173,9 +2171,9 @@ namespace ESCalCln10
                     {
                         cc.c += num;
                     }
-                    // A $ anywhere in the matched address is written back as $ on both the column
-                    // and the row.
-                    var ri = new ReplaceItem(item.Index, item.Length, cc.ToString(item.Value.IndexOf("$") >= 0));
+                    // Each $ in the matched address is kept on its own part, column or row.
+                    string s = cc.ToString();
+                    var ri = new ReplaceItem(item.Index, item.Length, (item.Value.StartsWith("$") ? "$" : "") + s.Substring(0, s.Length - cc.r.ToString().Length) + (item.Value.IndexOf("$", 1) >= 0 ? "$" : "") + cc.r);
                     lstRi.Add(ri);
                 }
                 // Replacements run from the end of the text, so earlier match positions stay valid
