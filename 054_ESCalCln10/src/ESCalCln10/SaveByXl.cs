@@ -358,6 +358,7 @@ namespace ESCalCln10
                     rowNd.SetAttribute("y", my.ToString());
                     rowNd.SetAttribute("nu", "0");
                     bool isNull = true;
+                    fldNmeList = "";
                     for (i = 0; i < wfiCnt; i++)
                     {
                         fldNd = m_oXml.CreateElement("f");
@@ -411,8 +412,8 @@ namespace ESCalCln10
                     {
                         isNull = false;
                     }
-                    // fldNmeList is not reset between cells, so once any required header is empty,
-                    // every later non-blank cell reports the accumulated names.
+                    // fldNmeList is reset for each cell, so only this cell's empty required headers
+                    // are reported, and only when the cell is not blank.
                     if (!isNull && !string.IsNullOrEmpty(fldNmeList))
                     {
                         SetErr(3, ResourceExternal1.ErrMsg(ResourceExternal1.LoadResString(3, "字段 @ 必填。"), fldNmeList));
