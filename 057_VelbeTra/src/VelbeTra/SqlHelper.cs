@@ -14,7 +14,7 @@ namespace VelbeTra
         /// This matches $, # or @ delimited tokens with an optional ? after the opening mark, and
         /// it also matches a bare "&amp;#".
         /// </summary>
-        private static Regex systemClass = new Regex(@"[\$\#\@]\??[\w\:\#]+[\.[0-9]{3}]*[\$\#\@]|&#");
+        private static Regex systemClass = new Regex(@"[\$\#\@]\??[\w\:\#]+(?:\.[0-9]{3})*[\$\#\@]|&#");
         /// <summary>
         /// This is public and static, so it must be filled before any lookup by system field.
         /// </summary>
