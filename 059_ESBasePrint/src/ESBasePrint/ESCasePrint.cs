@@ -101,8 +101,8 @@ namespace ESBasePrint
                 this._msGlobal.StylesXml = this.RcXml;
                 this._msGlobal.ContentXml = this.PropXml;
                 this._msGlobal.LayoutXml = this.ShapeXml;
-                // The same option text is used both as FontXml here and as the PageRange below.
-                this._msGlobal.FontXml = this._options;
+                // The op stack XML is used as FontXml here, and the option text as the PageRange below.
+                this._msGlobal.FontXml = this.OpStackXml;
                 this._msGlobal.SetDatabase(this._dbGlobal);
                 this._msGlobal.Generate(this.App);
                 this._plGlobal.MaxPage = this._msGlobal.GetPageCount();
