@@ -341,6 +341,8 @@ internal class PageExporter
                     endColumn = "c2";
                     fixedColumn = "r1";
                     fixedIndex = top;
+                    top = left;
+                    bottom = right;
                 }
                 // Walks the field's cells in query order, one record per step. A run of equal,
                 // non-empty values is merged when the value changes or at the last row. For
@@ -885,6 +887,9 @@ internal class PageExporter
             while (!records.eof)
             {
                 printBody = true;
+                zoom = 0;
+                fitHeight = "";
+                fitWidth = "";
                 sheet = records.get_fieldsInt(0, 0);
                 props = Settings.PageSettingsTable[sheet];
                 topMargin = double.Parse(props[PrintSettings.SettingKeys[11]]);
@@ -902,9 +907,8 @@ internal class PageExporter
                 }
 
                 bool hasFooterRows = false;
-                // This checks that key 1 exists but reads key 18, so it throws when key 18 is
-                // missing.
-                if (props.ContainsKey(PrintSettings.SettingKeys[1]) && props[PrintSettings.SettingKeys[18]] != "")
+                // Footer rows exist when key 1 is present and not empty.
+                if (props.ContainsKey(PrintSettings.SettingKeys[1]) && props[PrintSettings.SettingKeys[1]] != "")
                 {
                     hasFooterRows = true;
                 }
@@ -1137,6 +1141,11 @@ internal class PageExporter
         {
             rowOffset = records.get_fieldsInt(0, 0);
         }
+        bool firstPage;
+        using (records = Accessor.ExecQuery("select count(*) from __row where sh = " + sheet, null))
+        {
+            firstPage = records.get_fieldsInt(0, 0) == 0;
+        }
         // Available height is in unscaled units: the page height is divided by zoom/100, so a 100%
         // page at zoom 50 holds twice as many rows. For example, a 842-point page at zoom 50 gives
         // 1684 minus both margins. A zoom of zero would divide by zero, so Paginate always
@@ -1149,9 +1158,9 @@ internal class PageExporter
         if (printBody)
         {
             sqlParams.Clear();
-            // Only the first page reserves room for the top rows. Later pages reserve room for the
+            // Only the sheet's first page reserves room for the top rows. Later pages reserve room for the
             // repeated body-header and footer sections only.
-            if (page == 1)
+            if (firstPage)
             {
                 sql = "select sum(height) from _row where sh = ? and (section in (?,?,?))";
                 sqlParams.SetInt(0, "", sheet);
@@ -1173,7 +1182,7 @@ internal class PageExporter
                 available = available - records.get_fieldsInt(0, 0);
             }
         }
-        if (page == 1)
+        if (firstPage)
         {
             sqlParams.Clear();
             sql = "insert into __row (p,r,sh,height,rInPage)" +
@@ -1214,9 +1223,9 @@ internal class PageExporter
             sqlParams.SetInt(2, "", sheet);
             sqlParams.SetInt(3, "", 0);
 
-            // The first unplaced detail row whose running height exceeds the available space
-            // starts the next page. Only rows before it are copied onto this page.
-            using (records = Accessor.ExecQuery("select * from _row where sh = '" + sheet + "' and _p is null and section = " + 0 + " and _height > " + available + " limit 1 ", null))
+            // The first unplaced detail row after the first one whose running height exceeds the
+            // available space starts the next page. Only rows before it are copied onto this page.
+            using (records = Accessor.ExecQuery("select * from _row where sh = '" + sheet + "' and _p is null and section = " + 0 + " and _height > " + available + " and _height > height limit 1 ", null))
             {
                 if (records.eof == false)
                 {
@@ -1297,7 +1306,7 @@ internal class PageExporter
 
             using (records = Accessor.ExecQuery("select * from _row where _p is null" + " and sh = '" + sheet +
                 "' and section = '" + (int)track_type.BOTTOM + "'" +
-                " and _height > '" + available + "' limit 1", null))
+                " and _height > '" + available + "' and _height > height limit 1", null))
             {
                 if (records.eof != true)
                 {
@@ -1371,17 +1380,18 @@ internal class PageExporter
         Accessor.ExecSql(ref sql, sqlParams);
         int remainingRows = 0;
         sqlParams.Clear();
-        sql = "select count(*) from _row where sh = ? and _p is null and section = ?";
+        sql = "select count(*) from _row where sh = ? and _p is null and section in (?,?)";
         sqlParams.SetInt(0, "", sheet);
         sqlParams.SetInt(1, "", 0);
+        sqlParams.SetInt(2, "", (int)track_type.BOTTOM);
         using (records = Accessor.ExecQuery(sql, sqlParams))
         {
             remainingRows = records.get_fieldsInt(0, 0);
 
         }
 
-        // When no detail rows remain unplaced, the sheet is finished whatever the overflow value
-        // is.
+        // When no detail or bottom rows remain unplaced, the sheet is finished whatever the
+        // overflow value is.
         if (remainingRows == 0)
         {
 
@@ -1563,9 +1573,17 @@ internal class PageExporter
                             // the next page.
                             upperHeight = lastRowRecord.get_fieldsDouble("top", 0) + lastRowRecord.get_fieldsDouble("height", 0) - (shapes.get_fieldsDouble("sTop", 0) + shapes.get_fieldsDouble("rTop", 0));
                             lowerHeight = height - upperHeight;
-                            // The lower part is placed at the top of that last row, measured in
-                            // the layout of the top page.
-                            lowerTop = lastRowRecord.get_fieldsDouble("top", 0);
+                            // The lower part is placed at the top of the first row after that
+                            // last row on the next page.
+                            sql = " select * from __row where sh = ? and p = ? and r > ? order by rInPage limit 1 ";
+                            sqlParams.Clear();
+                            sqlParams.SetInt(0, "", shapes.get_fieldsInt("sheet", 0));
+                            sqlParams.SetInt(1, "", bottomPage);
+                            sqlParams.SetInt(2, "", lastRow);
+                            using (IESRecordset nextRowRecord = Accessor.ExecQuery(sql, sqlParams))
+                            {
+                                lowerTop = nextRowRecord.get_fieldsDouble("top", 0);
+                            }
                         }
                         else
                         {
@@ -1654,11 +1672,11 @@ internal class PageExporter
         Bitmap bitmap = new Bitmap((int)(widthRatio * image.Width), (int)(heightRatio * image.Height));
         using (Graphics graphics = Graphics.FromImage(bitmap))
         {
-            graphics.DrawImage(image, new PointF((float)(leftRatio * image.Width), (float)(topRatio * image.Height)));
+            graphics.DrawImage(image, new PointF((float)(-leftRatio * image.Width), (float)(-topRatio * image.Height)));
 
             using (System.IO.MemoryStream ms = new System.IO.MemoryStream())
             {
-                image.Save(ms, ImageFormat.Png);
+                bitmap.Save(ms, ImageFormat.Png);
 
                 return System.Convert.ToBase64String(ms.ToArray());
             }
