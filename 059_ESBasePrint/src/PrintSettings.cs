@@ -307,7 +307,7 @@ internal class PrintSettings
 
 	internal static int ColorToInt(System.Drawing.Color color)
 	{
-		return (int)color.R * 256 * 256 + (int)color.G * 256 + (int)color.B;
+		return (int)color.B * 256 * 256 + (int)color.G * 256 + (int)color.R;
 	}
 
 	internal bool IsLandscape(int index)
