@@ -1111,7 +1111,7 @@ class SheetWriter
                             }
                             if (xlId > 0)
                             {
-                                string sql = "update _cell set styleId ='" + xlId + "' where fId = '" + m_inf + "' and sh = '" + m_fId + "' and r1 = '" + m_r1 + "' and c1 = '" + m_c1 + "' and _cell.styleId <> '" + xlId + "'";
+                                string sql = "update _cell set styleId ='" + xlId + "' where fId = '" + m_inf + "' and sh = '" + m_fId + "' and r1 = '" + m_r1 + "' and c1 = '" + m_c1 + "' and (_cell.styleId is null or _cell.styleId <> '" + xlId + "')";
                                 this.m_idbAccessor.ExecSql(ref sql);
                             }
                         }
