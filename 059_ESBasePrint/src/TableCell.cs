@@ -98,12 +98,15 @@ internal class TableCell
         if (Hidden)
             return;
 
+        RectangleF savedBounds = bounds;
+        string savedText = text;
+        int savedAngle = angle;
         float left, right;
         //如果他是合并偏移的话
         if (cw != -1 && dw != -1)
         {
             // When a merge offset is given, the cell shifts right by half of (cw - dw) and keeps
-            // its width. This mutates bounds permanently, so repeated calls shift the cell again.
+            // its width. The original bounds are restored after drawing.
             left = bounds.Left + (cw - dw) / 2;
             right = bounds.Right + (cw - dw) / 2;
             bounds.Location = new PointF(left, bounds.Top);
@@ -133,8 +136,7 @@ internal class TableCell
                 if (format.Alignment == StringAlignment.Near)  //左对齐加字符串
                 {
                     // Indent pads the text with NUL characters on the aligned side, to push the
-                    // text inward. The text field itself is changed, so each redraw adds more
-                    // padding.
+                    // text inward. The text field is restored after drawing.
                     text = new string('\x00', Math.Abs(indent)) + text;
                 }
                 else if (format.Alignment == StringAlignment.Far)
@@ -210,6 +212,9 @@ internal class TableCell
 
 
         PrintBorder(g);
+        bounds = savedBounds;
+        text = savedText;
+        angle = savedAngle;
     }
     /// <summary>
     /// 绘制单元格四周边线
