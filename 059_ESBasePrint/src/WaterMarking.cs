@@ -144,7 +144,8 @@ public class WaterMarking
             {
                 // This large scratch bitmap only hosts a Graphics for MeasureString. Nothing is
                 // drawn on it.
-                g = Graphics.FromImage(new Bitmap(9999, 9999));
+                Bitmap measureBmp = new Bitmap(9999, 9999);
+                g = Graphics.FromImage(measureBmp);
 
                 // A FontSize of 0 falls back to 12. WordWaterMark uses the same rule, so the
                 // measured size matches the drawn size.
@@ -153,6 +154,7 @@ public class WaterMarking
                 //开始测量
                 ft = g.MeasureString(this.Word, drawFont);
                 g.Dispose();
+                measureBmp.Dispose();
                 w = (int)ft.Width;
 
                 // Adds the vertical extent of the rotated text, |w·sin(Angle)|, to the height.
@@ -575,9 +577,9 @@ public class WaterMarking
         }
         ang = (float)(ang / 180 * Math.PI);
 
-        // At Angle 0 with size 100×20 on a canvas 200 high, the point is (60,200).
-        pa.X = (float)(w / 2 * Math.Cos(ang) + h / 2 * Math.Cos(ang));
-        pa.Y = (float)(Height - w / 2 * Math.Sin(ang) - h / 2 * Math.Sin(ang));
+        // At Angle 0 with size 100×20 on a canvas 200 high, the point is (50,190).
+        pa.X = (float)(w / 2 * Math.Cos(ang) + h / 2 * Math.Sin(ang));
+        pa.Y = (float)(Height - w / 2 * Math.Sin(ang) - h / 2 * Math.Cos(ang));
         return pa;
     }
     //横向中间
