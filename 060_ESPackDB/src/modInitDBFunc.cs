@@ -52,9 +52,8 @@ public class modInitDBFunc
             }
             else
             {
-                string iniFileName = "ESUpg.ini";
-                // The ini path is relative, so it is resolved against the process working
-                // directory.
+                string iniFileName = Path.Combine(StartupPath(), "ESUpg.ini");
+                // The ini path is resolved against the startup folder.
                 if (!CreateDB_1(mDbm, "ESUpg", dbPath, iniFileName, st.uid, myState.pwd, 8))
                 {
                     return false;
@@ -194,8 +193,8 @@ public class modInitDBFunc
                 str12 = DBHelper.EncryptSM4(str8, "<SM4_KEY_4>");
 
 				num++;
-				// The same fieldValue1 is overwritten on every line, with fixed slot indexes 0 to
-				// 9, so only one insert happens after the loop.
+				// Each line's Sets at the fixed slot indexes 0 to 9 add the next row of fieldValue1,
+				// so the one insert after the loop writes a row for every line.
 				fieldValue1.SetInt(0, "fileId", num);
 				fieldValue1.SetText(1, "fileName", fileName);
 				fieldValue1.SetInt(2, "ifNeedReg", num2);
@@ -242,8 +241,8 @@ public class modInitDBFunc
             cESParams condition;
 			if (num > 0)
 			{
-				// str13 holds only names that were found; blobs are loaded only from "source", so
-				// files found in the startup folder get no content.
+				// str13 holds only names that were found; blobs are loaded from "source", or else
+				// from the startup folder.
 				strArray2 = str13.Split(new char[] { ',' });
 				for (num2 = 0; num2 < strArray2.Length; num2++)
 				{
@@ -252,6 +251,10 @@ public class modInitDBFunc
                     condition = new cESParams();
                     fileName = strArray2[num2];
                     str3 = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
+                    if (!File.Exists(str3))
+                    {
+                        str3 = StartupPath() + Path.DirectorySeparatorChar + fileName;
+                    }
                     if (File.Exists(str3))
                     {
                         condition.SetText(0, "fileName", fileName);

@@ -34,6 +34,7 @@ public class CreateDBTests : IDisposable
     {
         ToolHost host = new ToolHost();
         host.Stage("openGauss", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "openGauss"));
+        host.Stage("ESUpg.ini", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ESUpg.ini"));
         host.Answer["frmSys_SelectDB"] = f =>
         {
             ToolHost.Get<ComboBox>(f, "cboDBProduct").SelectedIndex = 3;

@@ -37,6 +37,7 @@ public class PackDBTests
         {
             string bin = AppDomain.CurrentDomain.BaseDirectory;
             host.Stage("openGauss", Path.Combine(bin, "openGauss"));
+            host.Stage("ESUpg.ini", Path.Combine(bin, "ESUpg.ini"));
             host.Stage("ESUpgFile.txt", null, "ESClient.dll,0,0,1,v1\r\nreadme.txt,0,0,0,v1\r\nabsent.dll,0,0,1,v1\r\n");
             string source = host.Stage("source");
             File.WriteAllBytes(Path.Combine(source, "ESClient.dll"), new byte[] { 77, 90, 0, 1, 2 });
