@@ -80,8 +80,9 @@ namespace PELLEVIA
                 txtPwd.Text = pwd;
                 Global.g_frmLogin = this;
                 Global.g_connState = conn;
+                object prevMain = Global.g_frmMain;
                 doLogin();
-                return true;
+                return !object.ReferenceEquals(prevMain, Global.g_frmMain);
             }
             catch (Exception ex)
             {
@@ -242,6 +243,24 @@ namespace PELLEVIA
             if (string.IsNullOrEmpty(Global.g_user.DispName))
             {
                 Global.g_user.DispName = Global.g_user.Name;
+            }
+            if (Global.g_user.UType == CESEnum_UserType.General || Global.g_user.UType == CESEnum_UserType.autoReg)
+            {
+                if (!Global.g_user.VerifyPwd(txtPwd.Text))
+                {
+                    ErrorControl.EchoError(this, -1, ResourceControl.LoadResString("386"), "");
+                    return;
+                }
+            }
+            else if (Global.g_user.UType == CESEnum_UserType.DomainUser)
+            {
+                if (!ValiLDAPUser(Global.g_user.Login, txtPwd.Text, Global.g_user.Domain))
+                    return;
+            }
+            else if (Global.g_user.UType == CESEnum_UserType.ldapUser)
+            {
+                if (!ValiLDAPUser(txtPwd.Text))
+                    return;
             }
             try
             {
