@@ -515,8 +515,9 @@ namespace ObmeNix.Controllers
                 return retVal;
             }
             MbForm fm = MbFormHelper._GetCurrentFm(kk, HttpContext.ApplicationInstance.Context, MySession);
-            MbFormHelper._SetFldValueWithFormValue(Request.Form, fm, rtfId, rowIndex);
-            retVal = fm.ExecRules(ruleDef, rtfId, rowIndex);
+            int realRttId = fm.RttIdOf(rtfId);
+            MbFormHelper._SetFldValueWithFormValue(Request.Form, fm, realRttId, rowIndex);
+            retVal = fm.ExecRules(ruleDef, realRttId, rowIndex);
             return retVal;
         }
 
@@ -1080,8 +1081,9 @@ namespace ObmeNix.Controllers
                 return retVal;
             }
             MbForm fm = MbFormHelper._GetCurrentFm(kk, HttpContext.ApplicationInstance.Context, MySession);
-            MbFormHelper._SetFldValueWithFormValue(Request.Form, fm, rtfId, rowIndex);
-            retVal = fm.OpenLink(rtfId, rowIndex, width, x, y, ref funcEd);
+            int realRttId = fm.RttIdOf(rtfId);
+            MbFormHelper._SetFldValueWithFormValue(Request.Form, fm, realRttId, rowIndex);
+            retVal = fm.OpenLink(realRttId, rowIndex, width, x, y, ref funcEd);
             var st = CurrentConnState();
 
             if (!funcEd.Equals("") && !funcEd.Equals("0")
@@ -1277,7 +1279,9 @@ namespace ObmeNix.Controllers
                         }
 
 
-                        var fileSpec = System.Web.HttpRuntime.AppDomainAppPath + Path.DirectorySeparatorChar + virtFilePath;
+                        var fileSpec = bt1 == CESEnum_BaseType.BFile
+                            ? Path.Combine(Path.GetTempPath(), virtFilePath)
+                            : System.Web.HttpRuntime.AppDomainAppPath + Path.DirectorySeparatorChar + virtFilePath;
                         Request.Files.Get(key).SaveAs(fileSpec);
                         retVal = true;
 
