@@ -319,6 +319,20 @@ namespace ObmeNix.Tests
         }
 
         [Fact]
+        public void StyleList_ShowsEachBorderUnderItsOwnName()
+        {
+            var u = site.NewUserInRole("pw-11", "Administrators");
+            var dba = site.Dba();
+            EsDatabase.Exec(dba, "insert into ES_MbTheme (ThemeId, Name, Selected, Readonly) values (7301, 'Plain', 0, 0)");
+            EsDatabase.Exec(dba, "insert into ES_MbStyle (StyleId, Name, Enable, Readonly, ThemeId, Content) values (7302, 'Cell', 1, 0, 7301, "
+                + "'border-right-style: dashed;border-top-style: dotted;border-right-color: blue')");
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("StyleSetting/List?id=7301");
+            Assert.True(page.Contains("&#39;border-right-style&#39;:&#39;dashed&#39;,&#39;border-top-style&#39;:&#39;dotted&#39;,"
+                + "&#39;border-right-color&#39;:&#39;blue&#39;,"), page);
+        }
+
+        [Fact]
         public void EachPageWithoutPostedData_RendersBehindTheLogin()
         {
             var u = site.NewUserInRole("pw-9", "Administrators");
