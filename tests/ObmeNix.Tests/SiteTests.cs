@@ -333,6 +333,15 @@ namespace ObmeNix.Tests
         }
 
         [Fact]
+        public void QueryDetail_OpenedWithoutItsQueryInTheSession_ShowsAnErrorPage()
+        {
+            var u = site.NewUser("pw-12");
+            site.Pages.LogIn(EsDatabase.AppDb, u.Id);
+            string page = site.Pages.Get("Qry/ShowQry?qryId=0&allFlds=");
+            Assert.True(page.StartsWith("200") && page.Contains("errNumber"), page);
+        }
+
+        [Fact]
         public void EachPageWithoutPostedData_RendersBehindTheLogin()
         {
             var u = site.NewUserInRole("pw-9", "Administrators");
