@@ -114,6 +114,7 @@ namespace EsWeb.Utility
                         }
                         lst.Add(vlu);
                     }
+                    return;
                 }
             }
         }
