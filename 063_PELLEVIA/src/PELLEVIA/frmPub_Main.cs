@@ -80,11 +80,15 @@ namespace PELLEVIA
         }
 
         /// <summary>
-        /// Closing the window only hides it. The close is always cancelled, so the form stays alive
+        /// Closing the window only hides it. The close is cancelled unless re-login was chosen, so the form stays alive
         /// and keeps receiving server messages. Real shutdown goes through CloseForm.
         /// </summary>
         private void frmPub_Main_FormClosing(object sender, FormClosingEventArgs e)
         {
+            if (this.DialogResult == DialogResult.Retry)
+            {
+                return;
+            }
             this.Hide();
             e.Cancel = true;
         }
