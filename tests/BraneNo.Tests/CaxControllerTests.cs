@@ -89,6 +89,16 @@ namespace BraneNo.Tests
         }
 
         [Fact]
+        public void FailedSaveIsReportedAndQuitWithoutSubscribersIsQuiet()
+        {
+            var ctrl = CaxControllerFactory.CreateController(false, 1, "AutoCAD 2021", "", dir);
+            Assert.False(ctrl.SaveFile(Path.Combine(dir, "copy.dwg")));
+            Assert.Equal("no drawing open", ctrl.ErrDesc);
+
+            Host(ctrl).Quit();
+        }
+
+        [Fact]
         public void LiveControllerIsReusedAndADisconnectedOneReplaced()
         {
             var first = CaxControllerFactory.CreateController(false, 1, "AutoCAD 2021", "", dir);
