@@ -103,4 +103,24 @@ public class ESWebClnTests
         Assert.Equal(3, save.ErrNumber);
         Assert.Equal("字段 [Item] 必填。", save.ErrDesc);
     }
+
+    [Fact]
+    public void GetXmls_CrossTableBlankCellDoesNotFailTheNextOne()
+    {
+        const string cross =
+            "<ts><t i='3' s='4' sh='1' r1='1' c1='2' r2='2' c2='3'>" +
+            "<f i='31' r1='2' c1='2' r2='2' c2='3' bt='1' isUrl='0' hm='0' merge='0' mergeDependFld='0' nn='0' n='Qty'/>" +
+            "<f i='32' r1='1' c1='2' r2='1' c2='3' bt='2' isUrl='0' hm='2' merge='0' mergeDependFld='0' nn='1' n='Month'/></t></ts>";
+        var book = new XSSFWorkbook();
+        ISheet sh = book.CreateSheet("s1");
+        sh.CreateRow(0).CreateCell(2).SetCellValue("Feb");
+        sh.CreateRow(1).CreateCell(2).SetCellValue(5);
+        string file = SaveBook(book, Path.Combine(NewDir(), "in.xlsx"));
+
+        var save = new SaveByXl();
+        string xml = save.GetXmls(cross, file);
+
+        Assert.Equal("", save.ErrDesc);
+        Assert.Contains("<r n=\"2\" x=\"2\" y=\"3\" nu=\"0\"><f i=\"32\" v=\"Feb\" bt=\"2\" s=\"0\" /><f i=\"31\" v=\"5\"", xml);
+    }
 }
