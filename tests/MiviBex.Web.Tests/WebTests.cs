@@ -283,5 +283,18 @@ namespace MiviBex.Web.Tests
                 Assert.Contains("value=\"Weekly\"", c.GetStringAsync("Analysis/GetBoard?objId=7202").Result);
             }
         }
+
+        /// <summary>A board's rights list their rules, and a rule opened for editing comes with its departments checked.</summary>
+        [Fact]
+        public void BoardRightsListTheirRulesAndTheirDepartments()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_Dept (DeptId, SuperId, DeptName) values (7611, 0, 'Sales');" +
+                "insert into ES_Acl (AuthId, ObjId, AuthBy, UserId, DeptScope, DeptIds) values (7612, 7610, 1, 1, 1, '7611')");
+            using (var c = LoggedIn())
+            {
+                Assert.Contains("&quot;AuthId&quot;:7612", c.GetStringAsync("Analysis/LoadBoardAcl?objId=7610").Result);
+                Assert.Matches("&quot;id&quot;:7611,[^}]*&quot;checked&quot;:true", c.GetStringAsync("Analysis/LoadTree?authId=7612").Result);
+            }
+        }
     }
 }
