@@ -159,6 +159,23 @@ namespace MiviBex.Web.Tests
             }
         }
 
+        /// <summary>InitBI run again finds the report tables of the first run and adds no second one.</summary>
+        [Fact]
+        public void InitBIRunAgainKeepsOneReportTableAPiece()
+        {
+            site.Sql("set search_path to " + BISite.AppDb + "; insert into ES_TmpClass (ClassId, SuperId, ClassName) values (7701, 0, 'Stock');" +
+                "insert into ES_BO (ObjId, ObjName, ObjType, ClassId) values (7702, 'Goods', 1, 7701);" +
+                "insert into ES_DataTable (DtId, DsId, DtName, State, IsView) values (7703, 0, 'T_Goods', 1, 0);" +
+                "insert into ES_DataField (FldId, DtId, FldName, FldNo, BaseType) values (7704, 7703, 'Qty', 1, 1)");
+            using (var c = site.Client())
+            {
+                Assert.Equal("true", Post(c, "api/Setup/InitBI"));
+                Assert.Equal("true", Post(c, "api/Setup/InitBI"));
+                Assert.Equal(1L, site.Sql("select count(*) from " + BISite.AppDb + ".ES_BITable where DtId = 7703"));
+                Assert.Equal(1L, site.Sql("select count(*) from " + BISite.AppDb + ".ES_BITable where ObjId = 7702"));
+            }
+        }
+
         [Fact]
         public void FoldersDataSourcesAndThemesAreKept()
         {
