@@ -28,11 +28,10 @@ public class modCmd
             pro.Start();
             pro.StandardInput.WriteLine(cmd + "&exit");
             pro.StandardInput.AutoFlush = true;
-            // Stdout is read only after the exit, so a command whose output fills the pipe buffer
-            // can block before cmd.exe finishes.
-            pro.WaitForExit();
+            // Stdout is drained before waiting, so large output cannot block the exit.
             pro.BeginErrorReadLine();
             result = pro.StandardOutput.ReadToEnd();
+            pro.WaitForExit();
             pro.Close();
         }
         catch (Exception ex)
@@ -56,8 +55,11 @@ public class modCmd
             pro.StartInfo.Arguments = arguments;
             pro.StartInfo.UseShellExecute = false;
             pro.StartInfo.RedirectStandardInput = true;
+            pro.StartInfo.RedirectStandardOutput = true;
             pro.StartInfo.CreateNoWindow = hide;
             pro.Start();
+            // Stdout is drained before waiting, so large output cannot block the exit.
+            result = pro.StandardOutput.ReadToEnd();
             //等待进程退出
             for (int i = 0; i < 50000; i++)
             {
@@ -66,9 +68,6 @@ public class modCmd
                 pro.Refresh();
                 Thread.Sleep(1000);
             }
-            // StandardOutput is not redirected here, so this read throws and leaves result
-            // unchanged.
-            result = pro.StandardOutput.ReadToEnd();
             pro.Close();
             pro.Dispose();
         }
