@@ -54,6 +54,24 @@ namespace ESBasePrint.Tests
             File.Delete(Path.Combine(Path.GetTempPath(), key + ".db"));
         }
 
+        [Fact]
+        public void ASheetWithAPageFooterPrints()
+        {
+            // The footer is the table's last row; the sheet sets no other page option.
+            ESCasePrint print = new ESCasePrint();
+            string key = "_ESPrintTest" + Guid.NewGuid().ToString("N");
+            print.ConnectLocal(key);
+            print.App = 2;
+            print.TpXml = Template;
+            print.RcXml = Values;
+            print.PropXml = Props.Replace("</Sheet>", "<Prop PropName='PageFooter' PropType='0' PropValue1='3' PropValue2='' r1='3' r2='3'/></Sheet>");
+            print.ShapeXml = "<shapes/>";
+            print.Options = "1,0|1";
+            Assert.True(print.KickOff());
+            Assert.True(Ink(Assert.Single(print.PrintPage()), 2, 2, 320, 26) > 20, "the title");
+            File.Delete(Path.Combine(Path.GetTempPath(), key + ".db"));
+        }
+
         private static int Ink(Bitmap page, int x1, int y1, int x2, int y2)
         {
             int dark = 0;
