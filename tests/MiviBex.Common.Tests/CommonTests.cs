@@ -43,5 +43,35 @@ namespace MiviBex.Common.Tests
                 Admin("esmasterdb", string.Format("drop schema {0} cascade; drop schema {1} cascade;", a, b));
             }
         }
+
+        /// <summary>
+        /// A caller's transaction is joined (a rolled-back insert leaves nothing), and an unbuffered
+        /// query and a grid reader can still be read after DBWrapper returns.
+        /// </summary>
+        [Fact]
+        public void DBWrapperJoinsTheCallersTransactionAndItsResultsCanBeRead()
+        {
+            try { Admin("postgres", "create database ESMasterDB"); } catch (PostgresException) { }
+            string a = "mivibex_common_t" + Guid.NewGuid().ToString("N").Substring(0, 6);
+            Admin("esmasterdb", string.Format("create schema {0}; create table {0}.Rec(Id serial, Name varchar(20)); insert into {0}.Rec(Name) values ('x');", a));
+            try
+            {
+                using (var conn = DBFactory.CreateConnection(a))
+                using (var tran = conn.BeginTransaction())
+                {
+                    DBWrapper.Execute("insert into Rec(Name) values (@Name)", a, new { Name = "y" }, tran);
+                    Assert.Equal(2L, DBWrapper.ExecuteScalar<long>("select count(*) from Rec", a, null, tran));
+                    tran.Rollback();
+                }
+                Assert.Equal(new[] { "x" }, DBWrapper.Query<string>("select Name from Rec", a, buffered: false).ToArray());
+                var grid = DBWrapper.QueryMultiple("select Name from Rec; select count(*) from Rec", a);
+                Assert.Equal("x", grid.ReadSingle<string>());
+                Assert.Equal(1L, grid.ReadSingle<long>());
+            }
+            finally
+            {
+                Admin("esmasterdb", string.Format("drop schema {0} cascade;", a));
+            }
+        }
     }
 }
