@@ -71,6 +71,7 @@ namespace ES_Sync_Server
         {
             try
             {
+                lock (dict)
                 foreach (Socket item in dict.Values)
                 {
                     if (item != null && item.Connected)
@@ -93,13 +94,13 @@ namespace ES_Sync_Server
             while (true)
             {
                 Socket soc = socketWatch.Accept();
-                dict.Add(soc.RemoteEndPoint.ToString(), soc);
+                lock (dict) { dict.Add(soc.RemoteEndPoint.ToString(), soc); }
                 ParameterizedThreadStart pts = new ParameterizedThreadStart(RecMsg);
                 Thread thr = new Thread(pts);
                 thr.IsBackground = true;
                 //开启线程接收消息
                 thr.Start(soc);
-                dictThread.Add(soc.RemoteEndPoint.ToString(), thr);
+                lock (dict) { dictThread.Add(soc.RemoteEndPoint.ToString(), thr); }
             }
         }
 
@@ -186,7 +187,9 @@ namespace ES_Sync_Server
                 {
                     if (CheckClientExist(clientKey))
                     {
-                        dict[clientKey].Send(buffer);
+                        Socket target;
+                        lock (dict) { target = dict[clientKey]; }
+                        target.Send(buffer);
                     }
                     else
                     {
@@ -211,6 +214,7 @@ namespace ES_Sync_Server
         /// <returns></returns>
         private bool CheckClientExist(string clientKey)
         {
+            lock (dict)
             if (dict.ContainsKey(clientKey)
                 && dict[clientKey] != null && dict[clientKey].Connected)
             {
@@ -229,16 +233,19 @@ namespace ES_Sync_Server
         {
             try
             {
-                if (dict.ContainsKey(key))
+                lock (dict)
                 {
-                    if (dict[key] != null && dict[key].Connected)
+                    if (dict.ContainsKey(key))
                     {
-                        //close the connection for both send and recv             
-                        dict[key].Shutdown(SocketShutdown.Both);
+                        if (dict[key] != null && dict[key].Connected)
+                        {
+                            //close the connection for both send and recv             
+                            dict[key].Shutdown(SocketShutdown.Both);
+                        }
                     }
+                    dict.Remove(key);
+                    dictThread.Remove(key);
                 }
-                dict.Remove(key);
-                dictThread.Remove(key);
             }
             catch (Exception ex)
             {
