@@ -67,5 +67,18 @@ namespace ESSvr3_Tests
             Assert.Equal(1, st.assigned);
             Assert.False(modIniFile.ReadIni_(ref st, ini + ".missing"));
         }
+
+        /// <summary>server.ini read and saved again keeps the database it names.</summary>
+        [Fact]
+        public void ServerIniSavedAgainKeepsItsDatabase()
+        {
+            string ini = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".ini");
+            File.WriteAllText(ini, "[server]\nserver=127.0.0.1\n[database]\ndatabase=ESSystem\n");
+            ServerIni si = new ServerIni();
+            si.Read(ini);
+            si.Write(ini);
+            Assert.Contains("database=ESSystem", File.ReadAllText(ini));
+            File.Delete(ini);
+        }
     }
 }
