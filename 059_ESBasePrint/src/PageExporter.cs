@@ -1142,7 +1142,8 @@ internal class PageExporter
             rowOffset = records.get_fieldsInt(0, 0);
         }
         bool firstPage;
-        using (records = Accessor.ExecQuery("select count(*) from __row where sh = " + sheet, null))
+        sqlParams.SetInt(0, "", sheet);
+        using (records = Accessor.ExecQuery("select count(*) from __row where sh = ?", sqlParams))
         {
             firstPage = records.get_fieldsInt(0, 0) == 0;
         }

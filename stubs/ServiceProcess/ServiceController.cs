@@ -99,12 +99,7 @@ namespace System.ServiceProcess
             // Status is read afresh each time.
         }
 
-        public void WaitForStatus(ServiceControllerStatus desiredStatus)
-        {
-            // Start and Stop have already taken effect.
-        }
-
-        public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)
+        public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout = default(TimeSpan))
         {
             // Start and Stop have already taken effect.
         }

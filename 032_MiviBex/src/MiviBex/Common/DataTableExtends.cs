@@ -38,7 +38,7 @@ namespace MiviBex.Common
                     // A null columns list writes every column. Otherwise only the named columns
                     // are written. DBNull becomes "" and every value is written as a JSON string.
                     if(columns == null || columns.Contains(dc.ColumnName))
-                        jsonString.Append(string.Format("\"{0}\":\"{1}\",", dc.ColumnName, dr[dc] == DBNull.Value ? "" : EscapeJson(dr[dc].ToString())));
+                        jsonString.Append(string.Format("\"{0}\":{1},", dc.ColumnName, Newtonsoft.Json.JsonConvert.ToString(dr[dc] == DBNull.Value ? "" : dr[dc].ToString())));
                 }
                 // Drops the comma after the row's last field.
                 jsonString.Remove(jsonString.Length - 1, 1);
@@ -50,27 +50,6 @@ namespace MiviBex.Common
                 jsonString.Remove(jsonString.Length - 1, 1);
             jsonString.Append("]");
             return jsonString.ToString();
-        }
-
-        private static string EscapeJson(string s)
-        {
-            StringBuilder sb = new StringBuilder(s.Length);
-            foreach (char c in s)
-            {
-                switch (c)
-                {
-                    case '"': sb.Append("\\\""); break;
-                    case '\\': sb.Append("\\\\"); break;
-                    case '\n': sb.Append("\\n"); break;
-                    case '\r': sb.Append("\\r"); break;
-                    case '\t': sb.Append("\\t"); break;
-                    default:
-                        if (c < 0x20) sb.Append("\\u").Append(((int)c).ToString("x4"));
-                        else sb.Append(c);
-                        break;
-                }
-            }
-            return sb.ToString();
         }
 
         public static int PageSize = 10;
