@@ -165,11 +165,11 @@ namespace NfsSvrConfig
 
 		private bool ValidateInput()
 		{
-			if (!this.CheckNotEmpty(this.TextBoxHost, ResourceControl.LoadResString(Lookup.Get(960), Lookup.Get(976))))
+			if (!this.CheckInteger(this.TextBoxHost, ResourceControl.LoadResString(Lookup.Get(960), Lookup.Get(976))))
 			{
 				return false;
 			}
-			if (!this.CheckNotEmpty(this.TextBoxRetryCount, ResourceControl.LoadResString(Lookup.Get(994), Lookup.Get(1010))))
+			if (!this.CheckInteger(this.TextBoxRetryCount, ResourceControl.LoadResString(Lookup.Get(994), Lookup.Get(1010))))
 			{
 				return false;
 			}
@@ -179,7 +179,7 @@ namespace NfsSvrConfig
 				{
 					return false;
 				}
-				if (!this.CheckNotEmpty(this.TextBoxServerPort, ResourceControl.LoadResString(Lookup.Get(1084), Lookup.Get(1100))))
+				if (!this.CheckInteger(this.TextBoxServerPort, ResourceControl.LoadResString(Lookup.Get(1084), Lookup.Get(1100))))
 				{
 					return false;
 				}
@@ -278,6 +278,17 @@ namespace NfsSvrConfig
 			return true;
 		}
 
+		private bool CheckInteger(TextBox textBox, string message)
+		{
+			if (!frmNfs_Config.IsInteger(textBox.Text))
+			{
+				MyMessageBox.EchoMsg(message, MessageBoxIcon.Asterisk);
+				textBox.Focus();
+				return false;
+			}
+			return true;
+		}
+
 		private void ButtonOk_Click(object sender, EventArgs e)
 		{
 			if (!this.ValidateInput())
@@ -309,13 +320,17 @@ namespace NfsSvrConfig
 
 		private void SaveControls()
 		{
-			// int.Parse throws on text that is not a number. ValidateInput only checks these boxes
-			// for emptiness.
+			// int.Parse throws on text that is not a number. ValidateInput checks that these boxes
+			// hold whole numbers; the port box is checked only in simple mode.
 			SettingsFile.SetBufferSize(int.Parse(this.TextBoxHost.Text));
 			SettingsFile.SetRetryCount(int.Parse(this.TextBoxRetryCount.Text));
 			SettingsFile.SetEnableLogging(this.RadioButtonSimple.Checked);
 			SettingsFile.SetHostName(this.TextBoxPath.Text);
-			SettingsFile.SetPort(int.Parse(this.TextBoxServerPort.Text));
+			int port;
+			if (int.TryParse(this.TextBoxServerPort.Text, out port))
+			{
+				SettingsFile.SetPort(port);
+			}
 			SettingsFile.SetUserName(this.TextBoxEntries.Text);
 			SettingsFile.SetUseSsl(this.CheckBoxUseSsl.Checked);
 			// Reads back the mode just written above, so this call must stay after
