@@ -98,7 +98,7 @@ public class ResourceControl
 			{
 				o.Text = text;
 			}
-			foreach (object obj3 in ((GroupBox)o).Controls)
+			foreach (object obj3 in ((ListView)o).Controls)
 			{
 				ResourceControl.ApplyLocalizedText((Control)obj3);
 			}
@@ -112,7 +112,7 @@ public class ResourceControl
 			}
 			return;
 		case "SplitContainer":
-			foreach (object obj5 in ((SplitContainer)o).Controls)
+			foreach (object obj5 in ((SplitContainer)o).Panel1.Controls)
 			{
 				ResourceControl.ApplyLocalizedText((Control)obj5);
 			}
