@@ -510,7 +510,7 @@ ErrorHandler:
 57:             If args(k) = "" Then Continue For
 61:             If Not IsDate(args(k)) Then Return ""
 
-66:             If InStr(tList, CStr(args(k))) = 0 Then
+66:             If InStr(tList & ",", "," & CStr(args(k)) & ",") = 0 Then
 69:                 tList = tList & "," & CStr(args(k))
                     ' Repeated holidays are skipped. Only holidays inside the range that fall on a
                     ' weekday are subtracted. Any non-date holiday makes the whole result empty.
