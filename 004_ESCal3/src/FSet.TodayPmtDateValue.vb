@@ -142,9 +142,9 @@ ErrHandle:
             vDate Like "[12][0-9][0-9][0-9][년]*[월]*[일]") Then
 
             vDate1(0) = Left(vDate, 2)
-            vDate1(1) = Mid(vDate, 3, 5)
+            vDate1(1) = Mid(vDate, 3, Len(CStr(vDate)) - 4)
             vDate1(2) = Right(vDate, 2)
-            vDate = vDate1(2) & vDate1(1) & vDate1(0)
+            vDate = vDate1(0) & vDate1(1) & vDate1(2)
         End If
         If (vDate Like "[12][0-9].*.*" Or _
             vDate Like "[12][0-9][/]*[/]*" Or _
@@ -314,7 +314,7 @@ ErrHandle:
                     If (ny1(2) = 29) Then
                         ny1(2) = 30
                     End If
-                    If (u_day = 31) Then
+                    If (u_day = 31 And ny1(2) = 30) Then
                         ny2(2) = 30
                         If (vDate1 < vDate2) Then
                             ny2(1) = ny2(1) - 1
@@ -324,7 +324,7 @@ ErrHandle:
                     If (ny1(2) = 28) Then
                         ny1(2) = 30
                     End If
-                    If (u_day = 31) Then
+                    If (u_day = 31 And ny1(2) = 30) Then
                         ny2(2) = 30
                         If (vDate1 < vDate2) Then
                             ny2(1) = ny2(1) - 1
