@@ -76,6 +76,9 @@ Partial Public Class FSet
         If (DD(1) = 2 And DD(2) = 29) AndAlso (Leap = False And dat(1) = 2) Then
             dat(2) = 28
         End If
+        If dat(2) > DateTime.DaysInMonth(CInt(dat(0)), CInt(dat(1))) Then
+            dat(2) = DateTime.DaysInMonth(CInt(dat(0)), CInt(dat(1)))
+        End If
 
         If DD(2) = 31 Then
 
