@@ -66,7 +66,7 @@ Partial Public Class FSet
             ' Fix truncates the basis, so 1.9 counts as 1. Any basis outside 0 to 4 returns 0.
             If Fix(args(2)) < 0 Or Fix(args(2)) > 4 Then Exit Function
         End If
-        If s = 3 Or (s > 3 And CBool(args(2)) = 0) Then
+        If s = 2 OrElse (s > 2 AndAlso Fix(args(2)) = 0) Then
             d(0) = SDATE
             d(1) = EDATE
             d(2) = 0
