@@ -191,8 +191,8 @@ ERR1:
                 For varnum = 1 To 9 - Len(DEC2BIN)
                     DEC2BIN = "1" & DEC2BIN
                 Next
-                DEC2BIN = "0" & DEC2BIN
             End If
+            DEC2BIN = "1" & DEC2BIN
 
         End If
 
@@ -206,7 +206,7 @@ ERR1:
                 If Val(args(1)) < Len(DEC2BIN) Then
                     Return 0
                 ElseIf Val(args(1)) > Len(DEC2BIN) Then
-                    For varnum = 1 To Val(args(1)) - Len(DEC2BIN)
+                    For varnum = 1 To Fix(Val(args(1))) - Len(DEC2BIN)
                         DEC2BIN = 9788.ToString & DEC2BIN
                     Next
                 End If
@@ -353,8 +353,8 @@ ERR1:
 
             weekCount = 0
             If shift = 1 Then
-                dt = DateAdd(DateInterval.Day, Weekday(DateSerial(Year(value), 1, starttday), FirstDayOfWeek.Sunday), DateSerial(Year(value), 1, 2))
-                shift = DateDiff(DateInterval.Day, dt, value.weekday, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+                dt = DateAdd(DateInterval.Day, 8 - Weekday(DateSerial(Year(value), 1, 1), starttday + 1), DateSerial(Year(value), 1, 1))
+                shift = DateDiff(DateInterval.Day, dt, CType(value, DateTime), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                 If shift < 0 Then
                     weekCount = 1
                 Else
