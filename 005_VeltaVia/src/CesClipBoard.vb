@@ -16,6 +16,7 @@ Public Class CesClipBoard
     ' https://stackoverflow.com/questions/899350/how-to-copy-the-text-to-clipboard-in-vb-net
 
     Private Shared m_sText As String = ""
+    Private Shared ReadOnly m_oLock As New Object()
 
     ''' <summary>
     ''' 获取剪贴板上的文本
@@ -25,24 +26,30 @@ Public Class CesClipBoard
 
         ' This is reset first, so a clipboard without text returns "" rather than the result of an
         ' earlier call.
-        m_sText = ""
-        Dim thread As New System.Threading.Thread(AddressOf GetText_)
-        thread.SetApartmentState(System.Threading.ApartmentState.STA)
-        thread.Start()
-        ' Join makes the caller wait until the worker has written m_sText before it is read.
-        thread.Join()
-        thread = Nothing
+        SyncLock m_oLock
+            m_sText = ""
+            Dim thread As New System.Threading.Thread(AddressOf GetText_)
+            thread.SetApartmentState(System.Threading.ApartmentState.STA)
+            thread.Start()
+            ' Join makes the caller wait until the worker has written m_sText before it is read.
+            thread.Join()
+            thread = Nothing
 
-        Return m_sText
+            Return m_sText
+        End SyncLock
 
     End Function
 
     Private Shared Sub GetText_()
-        Dim oClip As IDataObject = Clipboard.GetDataObject()
-        ' Non-text clipboard content leaves the result as "".
-        If (oClip.GetDataPresent(DataFormats.Text)) Then
-            m_sText = oClip.GetData(DataFormats.Text).ToString()
-        End If
+        Try
+            Dim oClip As IDataObject = Clipboard.GetDataObject()
+            ' Non-text clipboard content leaves the result as "".
+            If oClip IsNot Nothing AndAlso oClip.GetDataPresent(DataFormats.Text) Then
+                Dim oData As Object = oClip.GetData(DataFormats.Text)
+                If oData IsNot Nothing Then m_sText = oData.ToString()
+            End If
+        Catch ex As System.Runtime.InteropServices.ExternalException
+        End Try
 
     End Sub
 
@@ -56,19 +63,24 @@ Public Class CesClipBoard
         If String.IsNullOrEmpty(data) = True Then Exit Sub
 
         ' The shared field is the only way the text reaches the worker thread.
-        m_sText = data
-        Dim thread As New System.Threading.Thread(AddressOf SetText_)
-        thread.SetApartmentState(System.Threading.ApartmentState.STA)
-        thread.Start()
-        thread.Join()
-        thread = Nothing
+        SyncLock m_oLock
+            m_sText = data
+            Dim thread As New System.Threading.Thread(AddressOf SetText_)
+            thread.SetApartmentState(System.Threading.ApartmentState.STA)
+            thread.Start()
+            thread.Join()
+            thread = Nothing
+        End SyncLock
 
     End Sub
 
     Private Shared Sub SetText_()
 
         If String.IsNullOrEmpty(m_sText) = True Then Exit Sub
-        Clipboard.SetText(m_sText)
+        Try
+            Clipboard.SetText(m_sText)
+        Catch ex As System.Runtime.InteropServices.ExternalException
+        End Try
 
     End Sub
 
