@@ -70,6 +70,7 @@ Public Class DmController
 
         Catch ex As Exception
             m_oErr.SetError(-50, ex.Message, ResourceControl.LoadResString("156", "246"))
+            Return False
         End Try
 
 
@@ -223,7 +224,7 @@ Public Class DmController
                         For Each tDoc As DmDoc In docsBeDependOn.List
                             ' A failed dependency download is recorded but does not stop the main
                             ' document from opening.
-                            If Not tDoc.DownLoad(workDir, False, False) Then
+                            If Not tDoc.DownLoad(m_oDmSetting.GetWorkDir(), False, False) Then
                                 m_oErr.CheckExecIsOk(tDoc, "")
                             End If
                         Next
@@ -351,7 +352,7 @@ Public Class DmController
                     End If
                 End If
 
-                If ".doc;.xls;.txt;.jpg".Contains(sName.Substring(sName.Length - 4, 4)) Then
+                If sName.Length >= 4 AndAlso ".doc;.xls;.txt;.jpg".Contains(sName.Substring(sName.Length - 4, 4)) Then
                     .filenameUser = sName
                     .ext = .filenameUser.Substring(.filenameUser.LastIndexOf(".") + 1)
                 Else
