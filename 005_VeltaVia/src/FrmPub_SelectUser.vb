@@ -327,7 +327,7 @@ Public Class FrmPub_SelectUser
         Try
             ' The filter is rebuilt from the node name, which is the department Path given to
             ' AddNode.
-            grdUser.SetFilter("Path = '" & Replace(e.Node.Name, ".", "'") & "'")
+            grdUser.SetFilter("Path = '" & Replace(e.Node.Name, "'", "''") & "'")
 
             '显示选中的用户
             If Len(m_sIds) > 0 Then
@@ -433,6 +433,8 @@ Public Class FrmPub_SelectUser
                                 Optional ByRef deptIds As String = "", Optional ByRef deptNames As String = "", Optional ByVal rootDeptId As String = "", _
                                 Optional ByVal sameRoleUid As Integer = 0, Optional ByVal exceptUsers As String = "", Optional ByVal multiSelect As Boolean = True) As System.Windows.Forms.DialogResult
         m_sIds = ids
+        m_sNames = names
+        m_sLogins = logins
         m_sRootDeptId = rootDeptId
         m_iSameRolesUid = sameRoleUid
         m_sExceptUsers = exceptUsers
