@@ -58,12 +58,18 @@ Public Sub PopulateRTPrintProp(ByRef root As XmlElement, ByRef oProp As ESSheetP
     Dim propNode As XmlElement
     Dim sheetNode As XmlElement
     Dim RtNode As XmlElement
+    Dim defNode As XmlElement
     RtNode = root.SelectSingleNode("RPT_DEF/RPT_NORMAL")
     If RtNode Is Nothing Then
         RtNode = xmlDoc.CreateElement("RPT_NORMAL")
         ' RTID is written only when the node is created, never on later calls.
         RtNode.SetAttribute("RTID", oProp.RtId)
-        root.AppendChild(RtNode)
+        defNode = root.SelectSingleNode("RPT_DEF")
+        If defNode Is Nothing Then
+            defNode = xmlDoc.CreateElement("RPT_DEF")
+            root.AppendChild(defNode)
+        End If
+        defNode.AppendChild(RtNode)
     End If
     
     sheetNode = RtNode.SelectSingleNode("SHEET[@ID='" & oProp.Sh & "']")
