@@ -5,6 +5,7 @@ Imports System.Drawing.Printing
 Imports Microsoft.VisualBasic.ErrObject
 Imports System.Collections.Specialized
 Imports System.Xml
+Imports System.Runtime.InteropServices
 
 Module ModPrint
 Enum esPrintProp
@@ -250,7 +251,7 @@ Dim spName As String
         For I = 1 To glNumForms
             With udtToForms1(I - 1)
                 spName = PtrCtoVbString(.pName)
-                If ghPaperName.Contains(spName) Then
+                If PaperNameExists(spName) Then
                     spName = "paper_" & I
                 End If
                 ghPaperName.Add(I, spName)
@@ -268,7 +269,16 @@ EchoErr:
     Call MsgBox("开发人员注意，此提示的作用是检测Non-VB原因导致的BUG，如果有此贴出的BUG" & _
                 vbCrLf & "Err: " & Err.Description, _
                 MsgBoxStyle.Critical, "")
+    If hPrinter <> 0 Then Call ClosePrinter(hPrinter)
 End Sub
+
+Private Function PaperNameExists(ByVal name As String) As Boolean
+    Dim v As Object
+    For Each v In ghPaperName.Values
+        If CStr(v) = name Then Return True
+    Next
+    Return False
+End Function
 
 Public Function PtrCtoVbString(ByVal add As IntPtr) As String
     Dim RetStr As String
@@ -288,6 +298,7 @@ End Function
 Public Function AddNewPaper(ByVal paperName As String, ByVal x As Integer, ByVal y As Integer) As Boolean
 Dim hPrinter As Integer
 Dim formSize As SIZEL
+Dim bAdded As Boolean
     
     'get the printer handle --
     If OpenPrinter(gsPrintName, hPrinter, 0) = 0 Then
@@ -296,18 +307,20 @@ Dim formSize As SIZEL
         ' becomes 210000.
         formSize.cx = x * 100
         formSize.cy = y * 100
-        Call AddNewForm(hPrinter, formSize, paperName)
+        bAdded = AddNewForm(hPrinter, formSize, paperName)
         
         Call ClosePrinter(hPrinter)
     End If
     
-    AddNewPaper = True
+    AddNewPaper = bAdded
 
 End Function
 
 Public Function AddNewForm(ByRef printerHandle As Integer, ByRef formSize As SIZEL, ByRef formName As String) As Boolean
 Dim lResult As Integer
 Dim ToFinforms1 As New sFORM_INFO_1
+Dim udtForm As New FORM_INFO_1
+Dim pNameAddr As IntPtr = Marshal.StringToHGlobalAnsi(formName)
 Dim ToFinforms2() As Byte
 
     ToFinforms1.flags = 0
@@ -328,7 +341,11 @@ Dim ToFinforms2() As Byte
             
     ReDim ToFinforms2(Len(ToFinforms1))
             
-    Call CopyMemory(ToFinforms2(0), ToFinforms1, Len(ToFinforms1))
+    udtForm.flags = ToFinforms1.flags
+    udtForm.pName = pNameAddr.ToInt32()
+    udtForm.Size = ToFinforms1.Size
+    udtForm.ImageableArea = ToFinforms1.ImageableArea
+    ToFinforms2 = FormInfoToBytes(udtForm)
             
     lResult = AddForm(printerHandle, 1, ToFinforms2(0))
     If lResult = 0 Then
@@ -349,6 +366,20 @@ Dim ToFinforms2() As Byte
     Else
         AddNewForm = True
     End If
+    Marshal.FreeHGlobal(pNameAddr)
+End Function
+
+Private Function FormInfoToBytes(ByVal info As FORM_INFO_1) As Byte()
+    Dim size As Integer = Marshal.SizeOf(info)
+    Dim buf(size - 1) As Byte
+    Dim p As IntPtr = Marshal.AllocHGlobal(size)
+    Try
+        Marshal.StructureToPtr(info, p, False)
+        Marshal.Copy(p, buf, 0, size)
+    Finally
+        Marshal.FreeHGlobal(p)
+    End Try
+    Return buf
 End Function
 
 Public Sub Print_getAddress(ByVal selectionAddress As String, _
@@ -375,7 +406,7 @@ Public Sub Print_getAddress(ByVal selectionAddress As String, _
             rowAddress = Split(sTemp(0), "!")(1) & ":" & Split(sTemp(1), "!")(1)
         End If
     Else
-        rowAddress = Split(cellAddress, "!")(2)
+        rowAddress = Split(cellAddress, "$")(2)
     End If
     
     

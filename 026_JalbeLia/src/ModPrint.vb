@@ -180,7 +180,7 @@ Friend Module ModPrint
             For i = 1 To glNumForms
 
                 pName = PtrCtoVbString(aForm_Size(i - 1).pName)
-                If ghPaperName.Contains(pName) Then
+                If ghPaperName.Values.Cast(Of Object)().Contains(pName) Then
                     pName = "knownPaper" & i
                 End If
                 ghPaperName.Add(i, pName)
@@ -195,6 +195,7 @@ Friend Module ModPrint
         Exit Sub
 Error_Handler:
         MsgBox("Error in getting paper info on this computer: " & vbCrLf & Err.Description, MsgBoxStyle.Critical, "")
+        If hPrinter <> IntPtr.Zero Then ClosePrinter(hPrinter)
     End Sub
 
     ''' <summary>
@@ -214,21 +215,22 @@ Error_Handler:
     End Function
 
     ''' <summary>
-    ''' x and y are in tenths of a mm, the same unit as gaPaperSize. The result is True on every
-    ''' path; AddNewForm's result is not passed back.
+    ''' x and y are in tenths of a mm, the same unit as gaPaperSize. The result is AddNewForm's, False
+    ''' where the printer does not open.
     ''' </summary>
     Public Function AddNewPaper(paperName As String, x As Integer, y As Integer) As Boolean
         Dim ptr As IntPtr
+        Dim added As Boolean
         '  Open Windows Printer Spooler.
         If (OpenPrinter(gsPrintName, ptr, 0) <> 0) Then
             Dim pSize As SIZEL
             ' Tenths of a mm to thousandths: 2100 becomes 210000.
             pSize.cx = x * 100 '1000th cm
             pSize.cy = y * 100
-            AddNewForm(ptr, pSize, paperName)
+            added = AddNewForm(ptr, pSize, paperName)
             ClosePrinter(ptr) 'to avoid memory leak
         End If
-        Return True
+        Return added
     End Function
 
     ''' <summary>
@@ -250,21 +252,32 @@ Error_Handler:
         newForm.ImageableArea.Top = 0
         newForm.ImageableArea.Right = newForm.Size.cx
         newForm.ImageableArea.Bottom = newForm.Size.cy
-        ReDim pBuff(Len(newForm))
-        CopyMemory(pBuff(0), newForm, Len(newForm))
+        ' The spooler reads a FORM_INFO_1 whose pName points at the name text.
+        Dim info As FORM_INFO_1
+        Dim pNameAddr As IntPtr = Marshal.StringToHGlobalAnsi(formName)
+        info.pName = pNameAddr.ToInt32()
+        info.Size = newForm.Size
+        info.ImageableArea = newForm.ImageableArea
+        ReDim pBuff(Marshal.SizeOf(info) - 1)
+        Dim pInfo As IntPtr = Marshal.AllocHGlobal(pBuff.Length)
+        Marshal.StructureToPtr(info, pInfo, False)
+        Marshal.Copy(pInfo, pBuff, 0, pBuff.Length)
+        Marshal.FreeHGlobal(pInfo)
 
         ' Add the form to the list
         Res = AddForm(printerHandle, 1, pBuff(0))
         ' LastDllError is read straight after AddForm, before any other API call can replace it.
+        Dim lastDllError As Integer = Err.LastDllError
+        Marshal.FreeHGlobal(pNameAddr)
         If Res = 0 Then
             ' Give some info on failure
-            If Err.LastDllError = 80 Then ' 80 = Already Exists
+            If lastDllError = 80 Then ' 80 = Already Exists
                 Return True
-            ElseIf Err.LastDllError = 5 Then
+            ElseIf lastDllError = 5 Then
                 ' Access Denied...
                 MsgBox("You   do   not   have   permissions   to   add   a   form   to   " + gsPrintName, vbExclamation, "Access   Denied!")
             Else
-                MsgBox("Error:" & Err.LastDllError & _
+                MsgBox("Error:" & lastDllError & _
                         " Error   Adding   Form " & _
                         formName & _
                         "(" & _
