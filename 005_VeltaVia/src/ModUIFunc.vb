@@ -178,7 +178,7 @@ Module ModUiExpFunc
         Dim newName As String
         Dim v As String, multi As Boolean, clearOnCancel As Boolean, validName As Boolean
         Dim Repo As cRuleQryRepo
-        Dim errMsg As String, s_Name As String
+        Dim errMsg As String, s_Name As String, s_Id As String
         Dim isMultiSelect As Boolean
         msg = ResourceControl.LoadResString(rptRuleProp_hint4Name, _
                                             rptRuleProp_hint4NameExpl)
@@ -191,10 +191,11 @@ Module ModUiExpFunc
         If Len(newName) = 0 Then Exit Sub
         If newName = rule.RuleName Then Exit Sub
         '先设置为空，为了避免跟已经存在的双重校验到。兼容另存为
+        s_Id = rule.RuleId
         rule.RuleId = ""
         s_Name = rule.RuleName
-        ' The rule object is changed in place. If the uniqueness check fails, only the name is put
-        ' back.
+        ' The rule object is changed in place. If the uniqueness check or the add fails, the name
+        ' and id are put back.
         rule.RuleName = newName
         Repo = New cRuleQryRepo
         Call Repo.Connect(g_newConnState)
@@ -203,10 +204,13 @@ Module ModUiExpFunc
         If Not validName Then
             Call ErrorControl.EchoMsg(errMsg)
             rule.RuleName = s_Name
+            rule.RuleId = s_Id
             GoTo errH
         End If
         If Not Repo.Add(rule) Then
             Call ErrorControl.EchoError(Repo.ErrNumber, Repo.ErrDescription, f.Text)
+            rule.RuleName = s_Name
+            rule.RuleId = s_Id
             GoTo errH
         End If
         f.DialogResult = DialogResult.OK
@@ -248,7 +252,7 @@ errH:
                 ' InStr is 1-based and returns 0 when the keyword is absent. Those nodes are
                 ' skipped, and the start is shifted down by one for Select.
                 startIndex = InStr(txtSearch, aNode.GetAttribute(rptRuleProp_KeyWord), CompareMethod.Text)
-                keyWordLen = Len(aNode.GetAttribute(rptRuleProp_SFont))
+                keyWordLen = Len(aNode.GetAttribute(rptRuleProp_KeyWord))
                 If startIndex = 0 Then Continue For
                 rtx.Select(startIndex - 1 - red, keyWordLen)
                 R2 = 0
