@@ -491,8 +491,8 @@ Public Class SettingXmlHelper
                             xmlUserNd.RemoveChild(xmlLockColsNd)
                         End If
 
-                        If xmlUserNd.ChildNodes.Count = 0 Then
-                            xmlRoot.RemoveChild(xmlUserNd)
+                        If xmlUserNd.ChildNodes.Count = 0 AndAlso xmlUserNd.Attributes.Count <= 1 Then
+                            xmlUserNd.ParentNode.RemoveChild(xmlUserNd)
                         End If
                     End If
 
@@ -514,8 +514,8 @@ Public Class SettingXmlHelper
                             xmlUserNd.RemoveChild(xmlLockColsNd)
                         End If
 
-                        If xmlUserNd.ChildNodes.Count = 0 Then
-                            xmlRoot.RemoveChild(xmlUserNd)
+                        If xmlUserNd.ChildNodes.Count = 0 AndAlso xmlUserNd.Attributes.Count <= 1 Then
+                            xmlUserNd.ParentNode.RemoveChild(xmlUserNd)
                         End If
                     End If
                 Case Else
@@ -876,7 +876,7 @@ Public Class SettingXmlHelper
             Dim xmlUserNd As XmlElement = GetUserNodeOfServerApp(xmlRoot, True)
             If xmlUserNd Is Nothing Then Exit Sub
 
-            Dim item As XmlElement = CType(xmlUserNd.SelectSingleNode(String.Format("Std[@id='{0}' and @key='{1}']", userId, stdId)), XmlElement)
+            Dim item As XmlElement = CType(xmlUserNd.SelectSingleNode(String.Format("Std[@User='{0}' and @Std='{1}']", userId, stdId)), XmlElement)
             If item Is Nothing Then
                 item = xmlDoc.CreateElement("Std")
                 xmlUserNd.AppendChild(item)
@@ -898,7 +898,7 @@ Public Class SettingXmlHelper
             Dim xmlUserNd As XmlElement = GetUserNodeOfServerApp(xmlRoot, True)
             If xmlUserNd Is Nothing Then Return 0
 
-            Dim item As XmlElement = CType(xmlUserNd.SelectSingleNode(String.Format("Std[@id='{0}' and @key='{1}']", userId, stdId)), XmlElement)
+            Dim item As XmlElement = CType(xmlUserNd.SelectSingleNode(String.Format("Std[@User='{0}' and @Std='{1}']", userId, stdId)), XmlElement)
             If item Is Nothing Then Return 0
 
             Return CInt(item.GetAttribute("State"))
