@@ -393,9 +393,9 @@ Partial Public Class g_clientTool
             g_monitorMsg.Invoke(text, sPlugin)
 
             If g_monitorFile Is Nothing Then
-                writeStringLog(g_sExePath + "InstallLog", text, DateTime.Now.ToString("yyyyMMddHHmmssms"), "monitor.log")
+                writeStringLog(g_sExePath + "InstallLog", text, DateTime.Now.ToString("yyyyMMddHHmmssfff"), "monitor.log")
             Else
-                writeStringLog(g_sExePath + "InstallLog", text, g_monitorFile, "$" + DateTime.Now.ToString("yyyyMMddHHmmssms"))
+                writeStringLog(g_sExePath + "InstallLog", text, g_monitorFile, "$" + DateTime.Now.ToString("yyyyMMddHHmmssfff"))
             End If
         End If
     End Sub
