@@ -361,11 +361,11 @@ ErrorHandler:
                             End If
                         End If
                     Next
-                Case "临时数据库表"
+                Case "视图"
 
                     For i = 0 To lCount - 1
                         Dim bOk As Boolean
-                        ' Only views are listed under the temporary node.
+                        ' Only views are listed under the view node.
                         If .Item(i).IsView Then
 
                             If m_oState.ItemKey <> "" Then
@@ -454,6 +454,7 @@ ErrorHandler:
                                             grdSelTable.Text(grdSelTable.RowCount - 1, 3) = .Item(i).IsView
                                         End If
                                     End If
+                                    Exit For
                                 End If
                             Next j
                         Next
@@ -519,7 +520,7 @@ ErrorHandler:
             With m_oMenu.Item(i)
                 ' Collects the menus that are the selected node itself or lie beneath it. For node
                 ' id 7, a Path of ",3,7," matches while ",3,17," does not.
-                If Mid(tv.CurrentNode.Name, 2) = .Path Or _
+                If Mid(tv.CurrentNode.Name, 2) = .Id Or _
                     (InStr(1, .Path, "," & Mid(tv.CurrentNode.Name, 2) & ",")) > 0 Then
                     sRtIds = IIf(sRtIds = "", .Id, sRtIds & "," & .Id)
                 End If
