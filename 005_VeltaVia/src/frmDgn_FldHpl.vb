@@ -245,10 +245,10 @@ Friend Class frmDgn_FldHpl
 							
                 ' An empty edit mode is stored as 2.
                 oLink.LinkEditMode = IIf(grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode) = "", 2, grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode))
-                ' Option Compare Text makes this match "True" in any letter case. Any other text,
-                ' including empty, gives False.
-                oLink.LinkIgnoreFill = IIf(grdTmp.Text(i, CESEnum_GrdTmpCol.IgnoreFill) = "True", True, False)
-                oLink.CheckAuth = IIf(grdTmp.Text(i, CESEnum_GrdTmpCol.CheckAuth) = "True", True, False)
+                ' Matches "1", written by GetValue and the check box handlers, or the text InitGrd
+                ' loads. Any other text, including empty, gives False.
+                oLink.LinkIgnoreFill = IIf(grdTmp.Text(i, CESEnum_GrdTmpCol.IgnoreFill) = "1" Or grdTmp.Text(i, CESEnum_GrdTmpCol.IgnoreFill) = "允许转入对象已有数据", True, False)
+                oLink.CheckAuth = IIf(grdTmp.Text(i, CESEnum_GrdTmpCol.CheckAuth) = "1" Or grdTmp.Text(i, CESEnum_GrdTmpCol.CheckAuth) = "允许", True, False)
                 oLink.LinkPara = grdTmp.Text(i, CESEnum_GrdTmpCol.LinkPara)
                 oLink.LinkToUrl = ""
                 oLink.OpCond = grdTmp.Text(i, CESEnum_GrdTmpCol.OpCond)
@@ -297,11 +297,11 @@ ErrHandle:
 					If .Text(i, 5) <> "" And .Text(i, 4) <> "" Then
                         ' Template links store "toId::fromId", while URL links keep only the ToFld
                         ' id. With open type 3, the match and fill flags follow as 1 or 0, e.g.
-                        ' "F9::F2::1::0". Items are joined with "&".
+                        ' "F9::F2;1;0". Items are joined with "&".
                         tmpPara = IIf(linkType = Enum_LinkType.eEdCel_ToUrl, .Text(i, 5), .Text(i, 5) & "::" & .Text(i, 4))
                         If cboOpenType.ItemData = 3 Then
                             ' EditedFormattedValue includes a tick the user has not committed yet.
-                            tmpPara = tmpPara & "::" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Match)), 1, 0) & "::" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Fill)), 1, 0)
+                            tmpPara = tmpPara & ";" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Match)), 1, 0) & ";" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Fill)), 1, 0)
                         End If
 						Call PubFunc.AppItemToList(tmpPara, linkPara, "&", False)
 					End If
@@ -371,7 +371,7 @@ ErrHandle:
             tPara = grdTmp.Text(i, CESEnum_GrdTmpCol.LinkPara)
             If grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode) = "" Then
                 ' This writes into grdTmp itself, so CmdOk later reads the filled value.
-                grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode) = "35453"
+                grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode) = "2"
             End If
 
             If tPara = "" And (grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode) <> CStr(Enum_LinkType.eEdCel_ToUrl)) Then
@@ -381,11 +381,11 @@ ErrHandle:
                 Exit Function
             End If
             If (grdTmp.Text(i, CESEnum_GrdTmpCol.EditMode) = CStr(Enum_LinkType.eEdCel_ToTmp_RowCol)) Then
-                arrPara = Split(tPara, "&&")
+                arrPara = Split(tPara, "&")
                 j = 0
                 k = 0
                 For iRow = 0 To UBound(arrPara)
-                    ' Items are split on "&&" and their flags on ";". An item without two ';'
+                    ' Items are split on "&" and their flags on ";". An item without two ';'
                     ' parts, or with non-numeric flags, raises. Valid has no handler, so the error
                     ' lands in CmdOk's ErrHandle and nothing is saved.
                     b = Split(arrPara(iRow), ";")
@@ -610,7 +610,7 @@ ErrHandle:
         Dim gPara() As String
         Dim gPara2() As String
 		
-		tCop = Split(linkPara, "&&")
+		tCop = Split(linkPara, "&")
         topCnt = UBound(tCop)
 		
 		With grdPara
@@ -619,7 +619,7 @@ ErrHandle:
                 Call CmdNewRow_Click(cmdNewRow, New System.EventArgs)
                 If rtId <> "" Then
                     ' With rtId, each item is "toId::fromId", optionally followed by ";match;fill"
-                    ' flags of 0 or 1. Items are joined by "&&", e.g. "F9::F2;1;0&&F7::F3;0;0".
+                    ' flags of 0 or 1. Items are joined by "&", e.g. "F9::F2;1;0&F7::F3;0;0".
                     gPara2 = Split(tCop(iRow), ";")
                     ' The For bound was fixed when the loop began. Reusing topCnt here only holds
                     ' this item's part count and does not change how many items are read.
@@ -797,7 +797,7 @@ ErrHandle:
 	
     Private Sub GrdPara_CellValueChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdPara.CellValueChanged
         With grdPara
-            If .CurrentRowIndex = grdPara.ColumnIndex(CESEnum_GrdCol.Match) Or .CurrentRowIndex = grdPara.ColumnIndex(CESEnum_GrdCol.Fill) Then
+            If e.ColumnIndex = grdPara.ColumnIndex(CESEnum_GrdCol.Match) Or e.ColumnIndex = grdPara.ColumnIndex(CESEnum_GrdCol.Fill) Then
                 If grdTmp.CurrentRow Is Nothing Then Exit Sub
                 grdTmp.Text(grdTmp.CurrentRowIndex, CESEnum_GrdTmpCol.LinkPara) = GetLinkPara(cboLinkType.ItemData)
             End If
@@ -850,10 +850,10 @@ ErrHandle:
 		Call SetForm_SetDropDown(grdTmp.Text(grdTmp.CurrentRowIndex, CESEnum_GrdTmpCol.RtId))
         cboOpenType.ItemData = IIf(sOaF = "", CStr(0), grdTmp.Text(grdTmp.CurrentRowIndex, CESEnum_GrdTmpCol.EditMode))
 		Call SetForm_setGrdLinkFld(tLinkPara, tRtId)
-		chkIgnoreFill.Checked = tIgFill = "允许转入对象已有数据"
+		chkIgnoreFill.Checked = tIgFill = "允许转入对象已有数据" Or tIgFill = "1"
         ' Set after the open type, because ChangeGrdPara unticks chkCheckAuth on every open-type
         ' change.
-        chkCheckAuth.Checked = tChkAuth = "允许"
+        chkCheckAuth.Checked = tChkAuth = "允许" Or tChkAuth = "1"
 		' Updated last, so GetValue writes back to this row next time. After an error it still
 		' points at the earlier row.
 		m_iRow = grdTmp.CurrentRowIndex
