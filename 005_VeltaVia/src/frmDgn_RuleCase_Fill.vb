@@ -289,7 +289,7 @@ ContFor:
 	
 	''' <summary>
 	''' Clears the fill settings and rebuilds them from every tab's grid. Rows still showing the
-	''' 9086 resource text or an empty expression are left out, so no entry is kept for them.
+	''' 9086 or 9092 resource text or an empty expression are left out, so no entry is kept for them.
 	''' </summary>
 	Private Sub MakeFillManner()
         On Error GoTo ErrH
@@ -308,7 +308,7 @@ ContFor:
 				For j = 0 To oGrid.RowCount - 1
 					expr = oGrid.Text(j, CESEnum_GH.Exp)
 					FilState = 0
-                    If (expr <> "") And (Trim(expr) <> Trim(ResourceControl.LoadResString("9086", ""))) Then
+                    If (expr <> "") And (Trim(expr) <> Trim(ResourceControl.LoadResString("9086", ""))) And (Trim(expr) <> Trim(ResourceControl.LoadResString("9092", ""))) Then
                         ' Under Option Strict Off the cell text is converted to Boolean here.
                         If oGrid.Text(j, CESEnum_GH.IfIndex) Then
                             FilState = 1
