@@ -199,7 +199,7 @@ L1:
     For I = 0 To grd.RowCount - 1
       If Len(grd.Text(I, CESEnum_GH.eOpText)) > 0 Then ' fill values
         If (I = grd.CurrentRowIndex AndAlso curval IsNot Nothing) Then
-          If Len(CInt(curval)) > 0 Then m_oFillOpInfo.hasOrderBy = True
+          If CInt(curval) > 0 Then m_oFillOpInfo.hasOrderBy = True
         ElseIf Len(grd.Text(I, CESEnum_GH.eSort)) > 0 Then
           m_oFillOpInfo.hasOrderBy = True
         End If
@@ -225,6 +225,8 @@ L1:
       Call SetGrid_Seted(hFldsFilled)
     End If
     iFilledNum = hFldsFilled.Count
+    If m_oESTab.Id = m_oRule.FillManner.RttIdDest Then iFilledNum = m_oRule.FillManner.Count
+    grd.RowCount = iFilledNum + m_oESTab.Fields.Count - hFldsFilled.Count
     iUnFillNum = -1
     For I = 0 To m_oESTab.Fields.Count - 1
       If Not hFldsFilled.ContainsKey(m_oESTab.Fields.Item(I).Name) Then
@@ -929,6 +931,7 @@ L1:
     Private Sub grd_CellContentClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grd.CellContentClick
         ' A checkbox edit is committed at once so CellValueChanged fires on the click rather than
         ' when the cell loses focus.
+        If e.RowIndex < 0 Then Exit Sub
         If TypeOf grd.Rows(e.RowIndex).Cells(e.ColumnIndex) Is DataGridViewCheckBoxCell Then
             If grd.IsCurrentCellDirty = True Then
                 grd.CommitEdit(DataGridViewDataErrorContexts.Commit)
