@@ -95,7 +95,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
                     With fld
                         ' Identity fields start with an empty expression, and an empty expression
                         ' cannot be opened in the editor.
-                        grdDest.SetRow(grdDest.RowCount - 1, .Name, IIf(.IsIdentity = True, "", ResourceControl.LoadResString(gCore_PubResID + 252)), .Id)
+                        grdDest.SetRow(grdDest.RowCount - 1, .Name, IIf(.IsIdentity = True, "", ResourceControl.LoadResString(gCore_PubResID + 250)), .Id)
                     End With
                 End If
             Next
