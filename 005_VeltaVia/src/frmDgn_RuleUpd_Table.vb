@@ -110,7 +110,7 @@ ErrorHandler:
 				' 如果没找到，则默认选中目录树的所有表节点
 				'-------------------------------------------------------------
 				If nodRe Is Nothing Then
-					nodRe = tvTb.Nodes.Item(1)
+					nodRe = tvTb.Nodes.Item(0)
 				End If
 				
 				tvTb.SelectedNode = nodRe
@@ -239,7 +239,7 @@ ErrorHandler:
                     tvTb.AddNode(m_csNodKeyPreTmp & key, text, parentKey, m_csImgKeyPnLeaf, "")
                 End If
             Else
-                tvTb.AddNode(m_csNodKeyPreMn & key, text, parentKey, m_csImgKeyPnLeaf, "")
+                tvTb.AddNode(m_csNodKeyPreTmp & key, text, parentKey, m_csImgKeyPnLeaf, "")
             End If
         End If
     End Sub
@@ -256,7 +256,7 @@ ErrorHandler:
     End Sub
 
     Private Sub grdTb_CellClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdTb.CellClick
-        If grdTb.RowCount = 0 Then
+        If grdTb.RowCount = 0 OrElse e.RowIndex < 0 Then
             Exit Sub
         End If
 
@@ -328,8 +328,8 @@ ErrorHandler:
 						grdTb.Text(i, 2) = CType(.Item(i), ESDBTable).MapByRtIds
 					Next i
 					
-                ' Rows added here fill only column 1, so clicking one sets m_sRtId to an empty
-                ' value.
+                ' Rows added here fill both columns, so clicking one sets m_sRtId to the table's
+                ' menu ids.
                 Case m_csSTNodSys ' 系统表, 实际上只显示 字段来源为DB的表
 					
 					For i = 0 To iRowCount - 1
@@ -337,6 +337,7 @@ ErrorHandler:
                             grdTb.RowCount += 1
 
                             grdTb.Text(grdTb.RowCount - 1, 1) = CType(.Item(i), cPureDt).Name
+                            grdTb.Text(grdTb.RowCount - 1, 2) = CType(.Item(i), ESDBTable).MapByRtIds
                         End If
 					Next i
 					
