@@ -207,10 +207,10 @@ Label5:
 
 
         xlCtl = m_arrGrid(index)
-        If xlCtl.RowCount = 0 Then Exit Sub
+        If xlCtl.RowCount = 0 Then GoTo Label2
         n = xlCtl.CurrentRowIndex
         ' A negative index means no current row; an empty source cell has nothing to edit.
-        If n < 0 Or xlCtl.Text(n, 1) = "" Then Exit Sub
+        If n < 0 OrElse xlCtl.Text(n, 1) = "" Then GoTo Label2
 
 
         ' The placeholder marks an unmapped field; the editor gets an empty string instead. Option
@@ -237,6 +237,7 @@ Label5:
         End Select
 
 Label2:
+        fExp2.Dispose()
         fExp2 = Nothing
         Exit Sub
 
@@ -262,8 +263,8 @@ Label5:
 
         If m_arrGrid(n).RowCount > 0 Then
             Dim nRow As Integer = sender.Row
-            If nRow >= 0 And nRow < sender.RowCount _
-                And sender.Text(nRow, CESEnum_GH.Exp) <> "" Then
+            If nRow >= 0 AndAlso nRow < sender.RowCount _
+                AndAlso sender.Text(nRow, CESEnum_GH.Exp) <> "" Then
                 oIfReturn = True
             End If
         End If
@@ -363,8 +364,9 @@ Label5:
                 For j = 0 To xlCtl.RowCount - 1
                     sExp = xlCtl.Text(j, CESEnum_GH.Exp)
                     nType = 0
-                    ' Empty cells and cells holding the resource 1590 error text are not saved.
-                    If sExp <> "" And Not Trim(sExp) = Trim(ResourceControl.LoadResString(1590, "錯誤:")) Then
+                    ' Empty cells, cells holding the resource 1590 error text and unmapped placeholder cells are not saved.
+                    If sExp <> "" And Not Trim(sExp) = Trim(ResourceControl.LoadResString(1590, "錯誤:")) _
+                        And Not Trim(sExp) = Trim(ResourceControl.LoadResString(1041, "动态状态栏用(禁止编辑)")) Then
 
                         If CBool(xlCtl.Text(j, CESEnum_GH.IfIndex)) Then
                             nType = 1
