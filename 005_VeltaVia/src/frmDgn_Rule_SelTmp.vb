@@ -121,7 +121,7 @@ ErrHandler:
                     tv_AfterSelect(tv, New Windows.Forms.TreeViewEventArgs(oNode))
                     Dim lRow As Integer
                     lRow = grd.FindRow(CESEnum_GH.RtId, m_sRtIdDest, 0)
-                    If lRow > 0 Then
+                    If lRow >= 0 Then
                         grd.SelectedRow(lRow)
                     End If
                 End If
