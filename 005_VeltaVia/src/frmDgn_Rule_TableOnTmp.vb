@@ -156,7 +156,7 @@ ErrHandle:
         End If
 
         If m_sRtIdDest <> "" Then
-            tv.SelectedNode = tv.GetNode(CStr(CESEnum_TreeNode.NodAll) & m_sRtIdDest)
+            tv.SelectedNode = tv.GetNode(CStr(CESEnum_TreeNode.NodAll) & "-" & m_sRtIdDest)
         Else
             tv_AfterSelect(tv, New System.Windows.Forms.TreeViewEventArgs(tv.Nodes(0)))
         End If
@@ -387,7 +387,7 @@ ErrHandle:
             sRtIds = GetRtIdsFromMenu()
             For i = 0 To iTtl - 1
                 With m_oTabs.Item(i)
-                    If InStr(sRtIds, .RtId, CompareMethod.Text) > 0 And .Style <> CESEnum_TabStyle.ESTab_Chart Then
+                    If InStr("," & sRtIds & ",", "," & .RtId & ",", CompareMethod.Text) > 0 And .Style <> CESEnum_TabStyle.ESTab_Chart Then
                         grd.RowCount = grd.RowCount + 1
                         If Strings.Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
                             sDtName = Mid(.Name, 1, Len(.Name) - (Len(.RtName) + 2))
@@ -403,7 +403,7 @@ ErrHandle:
 
             For iRow = 0 To iTtl - 1
                 With m_oTabs.Item(iRow)
-                    If .RtId = Mid(e.Node.Name, 2) And .Style <> CESEnum_TabStyle.ESTab_Chart Then
+                    If .RtId = Mid(e.Node.Name, Len(CStr(CESEnum_TreeNode.NodAll) & "-") + 1) And .Style <> CESEnum_TabStyle.ESTab_Chart Then
                         grd.RowCount = grd.RowCount + 1
                         If Strings.Right(.Name, Len(.RtName) + 2) = "[" & .RtName & "]" Then
                             sDtName = Mid(.Name, 1, Len(.Name) - (Len(.RtName) + 2))
