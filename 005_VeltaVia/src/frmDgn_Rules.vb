@@ -164,7 +164,10 @@ ErrHandler:
                oRule.RtId = m_sRtId
                ' The repository delete comes first, then the XML node, then the grid row. The tree
                ' counts and later grid refills come from the XML, so it must lose the node too.
-               oRepo.Delete(oRule)
+               If Not oRepo.Delete(oRule) Then
+                  Err.Raise(oRepo.ErrNumber, , oRepo.ErrDescription)
+               End If
+               m_bSaveOccured = True
 
                oNode = m_oRulesRoot.SelectSingleNode("//Rule[@_Id='" & sId & "']")
                m_oRulesRoot.RemoveChild(oNode)
@@ -189,7 +192,9 @@ ErrHandler:
             oRule.RuleName = grd.Text(grd.CurrentRowIndex, 1)
             oRule.RuleType = nRT
             oRule.RtId = m_sRtId
-            oRepo.Delete(oRule)
+            If Not oRepo.Delete(oRule) Then
+               Err.Raise(oRepo.ErrNumber, , oRepo.ErrDescription)
+            End If
 
             oNode = m_oRulesRoot.SelectSingleNode("//Rule[@_Id='" & sId & "']")
             m_oRulesRoot.RemoveChild(oNode)
@@ -839,7 +844,8 @@ ErrHandler:
       With Me.grd
          .Text(i, 1) = oNode.GetAttribute(LoadResString(3205, "Name"))
          .Text(i, 2) = oNode.GetAttribute(LoadResString(3207, "Name"))
-         .Text(i, 3) = oNode.GetAttribute(LoadResString(3209, "Name"))
+         .Text(i, 3) = oNode.GetAttribute(LoadResString(3208, "Name"))
+         .Text(i, 4) = oNode.GetAttribute(LoadResString(3209, "Name"))
 
          '第5列放ID
          .Text(i, 5) = oNode.GetAttribute("_Id")
@@ -847,8 +853,8 @@ ErrHandler:
          .Text(i, 6) = oNode.GetAttribute("_Desc")
          '第7列放RuleType
          .Text(i, 7) = oNode.GetAttribute("_Type")
-         '第4列放AppOrder
-         .Text(i, 4) = oNode.GetAttribute("_AppOrder")
+         '第8列放AppOrder
+         .Text(i, 8) = oNode.GetAttribute("_AppOrder")
       End With
    End Sub
 
