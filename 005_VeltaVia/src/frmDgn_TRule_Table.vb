@@ -1007,6 +1007,7 @@ errTrap_Renamed:
 
         AddHandler popu.OkHandler, AddressOf grd_SelectField '' 绑定选中事件
         popu.ShowDialog()
+        popu.Dispose()
 
     End Sub
 
