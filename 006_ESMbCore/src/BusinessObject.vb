@@ -244,9 +244,7 @@ Public MustInherit Class BusinessObject
             If oRs.eof Then Return True
 
             sFullName = CStr(oRs.fieldsText(FLD_ES_DTNAME)) & "." & CStr(oRs.fieldsText(FLD_MB_FLDNAME))
-            If StdName IsNot Nothing Then
-                StdName = CStr(oRs.fieldsText(FLD_ES_STDNAME))
-            End If
+            StdName = CStr(oRs.fieldsText(FLD_ES_STDNAME))
 
             Return True
         Catch ex As System.Runtime.InteropServices.COMException

@@ -461,11 +461,7 @@ Public Class EsMbListItem
             If Not m_err.CheckExecIsOk(Me.m_oDba, Me.ToString) Then Return False
             If rs.eof Then Return True
             sFullName = rs.fieldsText("DtName") & "." & rs.fieldsText("FldName")
-            ' StdName is filled only when the caller passes a non-Nothing value. The default
-            ' Nothing means "not wanted".
-            If StdName IsNot Nothing Then
-                StdName = rs.fieldsText("StdName")
-            End If
+            StdName = rs.fieldsText("StdName")
             Return True
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
