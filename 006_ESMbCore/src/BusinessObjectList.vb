@@ -199,7 +199,14 @@ Public MustInherit Class BusinessObjectList(Of T)
             m_oKey2Idx.Add(DirectCast(o, IBoHasKey).Key, m_oList.Count)
         End If
         If m_bCanFindByName Then
-            m_oName2Idx.Add(DirectCast(o, IBoHasName).Name, m_oList.Count)
+            Try
+                m_oName2Idx.Add(DirectCast(o, IBoHasName).Name, m_oList.Count)
+            Catch
+                If m_bCanFindByKey Then
+                    m_oKey2Idx.Remove(DirectCast(o, IBoHasKey).Key)
+                End If
+                Throw
+            End Try
         End If
 
         m_oList.Add(o)
@@ -275,6 +282,9 @@ Public MustInherit Class BusinessObjectList(Of T)
             Dim bo As T = Me.FindByKey(key, idx)
             '计算新的索引号
             Dim iNewIdx As Integer = idx + moveStep
+            If iNewIdx < 0 OrElse iNewIdx >= Me.List.Count Then
+                Throw New ArgumentOutOfRangeException("moveStep")
+            End If
             '更改位置
             Me.List.RemoveAt(idx)
             Me.List.Insert(iNewIdx, bo)

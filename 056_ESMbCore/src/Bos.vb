@@ -96,7 +96,14 @@ Public MustInherit Class Bos(Of T)
         End If
 
         If (m_bCanFindByName) Then
-            m_hName.Add(DirectCast(o, IBoHasName).Name, m_oList.Count())
+            Try
+                m_hName.Add(DirectCast(o, IBoHasName).Name, m_oList.Count())
+            Catch
+                If (m_bCanFindByKey) Then
+                    m_hKey.Remove(DirectCast(o, IBoHasKey).Key)
+                End If
+                Throw
+            End Try
         End If
 
         m_oList.Add(o)

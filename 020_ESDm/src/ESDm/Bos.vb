@@ -86,7 +86,14 @@ Public MustInherit Class Bos(Of T)
         End If
 
         If Me.m_bCanFindByName Then
-            m_hashByName.Add(CType(o, IBoHasName).Name, m_oList.Count)
+            Try
+                m_hashByName.Add(CType(o, IBoHasName).Name, m_oList.Count)
+            Catch
+                If Me.m_bCanFindByKey Then
+                    m_hashByKey.Remove(CType(o, IBoHasKey).Key)
+                End If
+                Throw
+            End Try
         End If
         m_oList.Add(o)
     End Sub
@@ -157,6 +164,9 @@ Public MustInherit Class Bos(Of T)
 
             Dim o As T = Me.FindByKey(key, idx)
             Dim idxNew As Integer = idx + moveStep
+            If idxNew < 0 OrElse idxNew >= Me.List.Count Then
+                Throw New ArgumentOutOfRangeException("moveStep")
+            End If
             Me.List.RemoveAt(idx)
             Me.List.Insert(idxNew, o)
             Dim minIdx As Integer = Math.Min(idx, idxNew)
