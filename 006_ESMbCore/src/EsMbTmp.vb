@@ -114,6 +114,7 @@ Public Class EsMbTmp
             End If
 
             LoadFromRecordset(rsAll)
+            If Me.ErrNumber <> 0 Then Return False
 
             Dim strUpdTables As String = "" '需要更新的表
             If rwFlag.Equals("w", StringComparison.CurrentCultureIgnoreCase) Then
@@ -223,12 +224,13 @@ Public Class EsMbTmp
 
         Dim table As ESRtTable
         Dim n, j, k As Integer
+        m_indexSpec = ""
+        m_indexDesc = ""
 
         For n = 0 To arrIndexSpec.Length - 1
             '只处理系统域即标识符
             If arrIndexSpec(n).StartsWith("<sysVar") Then
-                ' Appends to whatever m_indexSpec and m_indexDesc already hold. Init below then
-                ' stores the combined lists.
+                ' Init below then stores the lists.
                 PubFunc.AppItemToList(arrIndexSpec(n), m_indexSpec)
                 ' Assumes IndexDesc has at least as many comma items as IndexSpec. A shorter list
                 ' throws here.
@@ -289,7 +291,10 @@ Public Class EsMbTmp
                 iParam += 1
                 .SetDate(iParam, "UpdTime", Date.Now)
             End With
-            Me.m_oDba.InsertTable("ES_MbTmp", params)
+            If Not Me.m_oDba.InsertTable("ES_MbTmp", params) Then
+                m_err.CheckExecIsOk(m_oDba)
+                Return False
+            End If
             If Not m_oDba.CommitTrans() Then
                 m_err.CheckExecIsOk(m_oDba, ToString)
                 Return False
@@ -450,11 +455,10 @@ Public Class EsMbTmp
             arrF = desc.Split(".")
             For Each tb In tbList
                 If tb.Name = arrF(0) Then
-                    res = res & ",<T" & tb.Id & "."
                     sCount = tb.Fields.Count
                     For i = 0 To sCount - 1
                         If tb.Fields.Item(i).Name = arrF(1) Then
-                            res = res & "F" & tb.Fields.Item(i).Id & ">"
+                            res = res & ",<T" & tb.Id & ".F" & tb.Fields.Item(i).Id & ">"
                             ' Stops at the first field whose name matches and moves on to the next
                             ' description.
                             GoTo NextDesc

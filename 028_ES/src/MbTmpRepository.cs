@@ -178,14 +178,11 @@ using CLDBCommon;
                     {
                         continue;
                     }
-                    // The table part is appended before the field is looked up, so an unknown
-                    // field leaves an unclosed "<T3." in the result.
-                    ret = ret + "," + "<T" + rtt.Id + ".";
                     foreach (ESRtField rtf in rtt.Fields)
                     {
                         if (rtf.Name == l3s[1])
                         {
-                            ret = ret + "F" + rtf.Id + ">";
+                            ret = ret + "," + "<T" + rtt.Id + ".F" + rtf.Id + ">";
                             break;
                         }
                     }

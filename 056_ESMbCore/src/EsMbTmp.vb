@@ -170,6 +170,7 @@ Public Class EsMbTmp
                 Return False
             End If
             SetPropFromRs(rs)
+            If Me.ErrNumber <> 0 Then Return False
 
             Dim sRtFIds As String = "" '包含了关联表配置的表单Id
             ' Only for "w", matched case-insensitively: collects form ids reached through list
@@ -243,6 +244,8 @@ Public Class EsMbTmp
         Dim aIndexDesc() As String = Split(sIndexDesc, ",")
 
         Dim indesx As Integer
+        m_sIndexSpec = ""
+        m_sIndexDesc = ""
 
         Dim rtTable As ESRtTable
         Dim rtTables As ESRtTables = Nothing
@@ -265,8 +268,7 @@ Public Class EsMbTmp
 
         For indesx = 0 To aIndexSpec.Length - 1
             If aIndexSpec(indesx).StartsWith("<sysVar") Then
-                ' Results are appended to the existing m_sIndexSpec/m_sIndexDesc values, which
-                ' Init then stores back.
+                ' Init then stores the lists back.
                 AppItemToList(aIndexSpec(indesx), m_sIndexSpec, ",")
                 AppItemToList(aIndexDesc(indesx), m_sIndexDesc, ",")
             End If
@@ -328,8 +330,10 @@ Public Class EsMbTmp
                 .SetInt(iptIndx, FLD_MB_ONLYSHOWCOMPLETEDFLDS, CInt(IIf(m_bOnlyShowCompletedFlds, 1, 0)))
             End With
 
-            ' The insert result is not checked. Success depends on CommitTrans.
-            m_oDba.InsertTable(CESConst_mb_fldDefine.ES_MBTMP, objParams)
+            If Not m_oDba.InsertTable(CESConst_mb_fldDefine.ES_MBTMP, objParams) Then
+                m_err.CheckExecIsOk(m_oDba, "")
+                Return False
+            End If
             If Not m_oDba.CommitTrans() Then
                 m_err.CheckExecIsOk(m_oDba, Me.ToString)
                 Return False
@@ -457,12 +461,11 @@ Public Class EsMbTmp
             Dim bFound As Boolean = False
             For Each tab As ESRtTable In tabs
                 If tab.Name = strFld(0) Then
-                    strIndexSpec = strIndexSpec & ",<T" & tab.Id & "."
                     ' tab.Fields must actually be a List(Of ESRtField), or this cast throws.
                     Dim icount As Integer = CType(tab.Fields, List(Of ESRtField)).Count
                     For i = 0 To icount - 1
                         If tab.Fields.Item(i).Name = strFld(1) Then
-                            strIndexSpec = strIndexSpec & "F" & tab.Fields.Item(i).Id & ">"
+                            strIndexSpec = strIndexSpec & ",<T" & tab.Id & ".F" & tab.Fields.Item(i).Id & ">"
                             bFound = True
                             Exit For
                         End If
