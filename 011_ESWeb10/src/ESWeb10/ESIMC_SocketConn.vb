@@ -25,34 +25,45 @@ Public Class ESIMC_SocketConn
             Dim endPoint As New System.Net.IPEndPoint(address, point)
             Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, _
                 ProtocolType.Tcp)
-            m_bConnSucc = False
-            ' Reset before BeginConnect so that a signal left by an earlier call is not taken as
-            ' the completion of this one.
-            m_oTimeoutObject.Reset()
-            socket.BeginConnect(endPoint, New AsyncCallback(AddressOf CallBackConn), socket)
+            ' Each call gets its own event and result flag, so a signal or result from another
+            ' call is not taken as the completion of this one.
+            Dim state As New ConnState(socket)
+            socket.BeginConnect(endPoint, New AsyncCallback(AddressOf CallBackConn), state)
 
             ' WaitOne returns False after 3000 ms without a signal, which makes the method return
             ' Nothing.
-            If m_oTimeoutObject.WaitOne(3000, False) Then
-                If m_bConnSucc Then
+            If state.Done.WaitOne(3000, False) Then
+                If state.Succ Then
                     Return socket
                 End If
             End If
+            socket.Close()
         Catch ex As Exception
         End Try
         Return Nothing
     End Function
 
+    Private Class ConnState
+        Public ReadOnly ConnSocket As Socket
+        Public ReadOnly Done As New System.Threading.ManualResetEvent(False)
+        Public Succ As Boolean
+        Public Sub New(ByVal s As Socket)
+            ConnSocket = s
+        End Sub
+    End Class
+
     Private Shared Sub CallBackConn(ByVal res As IAsyncResult)
+        Dim state As ConnState = TryCast(res.AsyncState, ConnState)
         Try
-            If Not (res.AsyncState Is Nothing) Then
-                Dim socket As Socket = CType(res.AsyncState, Socket)
-                m_bConnSucc = socket.Connected
+            If Not (state Is Nothing) Then
+                state.Succ = state.ConnSocket.Connected
             End If
         Catch ex As Exception
         Finally
             ' Set in Finally so the waiting Conn wakes even when reading the socket state throws.
-            m_oTimeoutObject.Set()
+            If Not (state Is Nothing) Then
+                state.Done.Set()
+            End If
         End Try
     End Sub
 
