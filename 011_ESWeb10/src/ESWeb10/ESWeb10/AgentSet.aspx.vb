@@ -226,10 +226,10 @@ Partial Public Class AgentSet
 
                 row.Cells(0).InnerHtml = AgentUserId
                 row.Cells(0).Style.Add("display", "none")
-                row.Cells(1).InnerHtml = AgentTmpIds
+                row.Cells(1).InnerHtml = HttpUtility.HtmlEncode(AgentTmpIds)
                 row.Cells(1).Style.Add("display", "none")
-                row.Cells(2).InnerHtml = user.DeptName
-                row.Cells(3).InnerHtml = user.Name
+                row.Cells(2).InnerHtml = HttpUtility.HtmlEncode(user.DeptName)
+                row.Cells(3).InnerHtml = HttpUtility.HtmlEncode(user.Name)
 
                 If AgentTmpIds = "" Or AgentTmpNames = "" Then
                     ' The row number passed is i + 1 because row 0 of the table is the title row.
@@ -238,7 +238,7 @@ Partial Public Class AgentSet
                 Else
                     ' When template ids and names exist, they are passed to the script so the
                     ' picker opens with the current selection.
-                    AgentSelect = "<select id='T" + AgentUserId + "' onchange='OpenSeleteTmps(" + CStr(i + 1) + ",""" + AgentTmpIds + """,""" + AgentTmpNames + """)'>"
+                    AgentSelect = "<select id='T" + AgentUserId + "' onchange='OpenSeleteTmps(" + CStr(i + 1) + ",""" + ScriptArg(AgentTmpIds) + """,""" + ScriptArg(AgentTmpNames) + """)'>"
                 End If
 
                 If AgentHasAll = "1" Then
@@ -258,10 +258,10 @@ Partial Public Class AgentSet
                 If AgentTmpIds = "" Or AgentTmpNames = "" Then
                     BtnSelect = "<input type='button' value='...' onclick='OpenSeleteTmps(" + CStr(i + 1) + ")'>"
                 Else
-                    BtnSelect = "<input type='button' value='...' onclick='OpenSeleteTmps(" + CStr(i + 1) + ",""" + AgentTmpIds + """,""" + AgentTmpNames + """)'>"
+                    BtnSelect = "<input type='button' value='...' onclick='OpenSeleteTmps(" + CStr(i + 1) + ",""" + ScriptArg(AgentTmpIds) + """,""" + ScriptArg(AgentTmpNames) + """)'>"
                 End If
 
-                row.Cells(5).InnerHtml = AgentTmpNames + BtnSelect
+                row.Cells(5).InnerHtml = HttpUtility.HtmlEncode(AgentTmpNames) + BtnSelect
 
                 row.Cells(6).InnerHtml = "<input type='button' value='" _
                     + mRm.GetString("S00087") + "' class='btn' onclick=DelAgent('" + row.ID + "')>"
@@ -313,9 +313,13 @@ Partial Public Class AgentSet
             Me.hidAllTmpIds.Value = AgentAllTmpIds
 
         Catch ex As Exception
-
+            Throw New Exception(ex.ToString)
         End Try
     End Sub
+
+    Private Function ScriptArg(ByVal s As String) As String
+        Return HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(s))
+    End Function
 
     Private Function GetTmpNames(ByVal sTmpIds As String) As String
 
@@ -427,6 +431,7 @@ Partial Public Class AgentSet
                 obj.AgentUsers = node.OuterXml
                 If .Save(obj) = False Then
                     errWindow.errDebug(Me, .ErrNumber, .ErrDescription, True)
+                    Exit Sub
                 End If
 
                 Response.Write("<Script type='text/javascript' language='javascript'>alert('" + mRm.GetString("S00554") + "')</script>")
