@@ -240,8 +240,8 @@ Partial Public Class BaseBook
                 pa = rc.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" & pc.GetAttribute("i") & "']")
                 With rc
                     sr1 = .GetAttribute("r1") : sc1 = .GetAttribute("c1")
-                    sr2 = IIf(.HasAttribute("r2"), .GetAttribute("r2"), 0)
-                    sc2 = .GetAttribute("c2") : sh = pc.GetAttribute("sh")
+                    sr2 = IIf(.HasAttribute("r2"), .GetAttribute("r2"), sr1)
+                    sc2 = IIf(.HasAttribute("c2"), .GetAttribute("c2"), sc1) : sh = pc.GetAttribute("sh")
                     For r = sr1 To sr2
                         For c = sc1 To sc2
                             ' Each formula cell in the range resolves its own parameter range. A
@@ -261,10 +261,10 @@ Partial Public Class BaseBook
                 '参数是单元格
                 With pc
                     prRow = .GetAttribute("r1") : prCol = .GetAttribute("c1")
-                    ' When r2 or c2 is missing, the bound is 0, so the loops below run only when
-                    ' the start is 0 or less.
-                    fmCol2 = IIf(.HasAttribute("r2"), .GetAttribute("r2"), 0)
-                    fmRow2 = IIf(.HasAttribute("c2"), .GetAttribute("c2"), 0)
+                    ' When r2 or c2 is missing, the bound is the start, so the loops below cover
+                    ' a single row or column.
+                    fmCol2 = IIf(.HasAttribute("r2"), .GetAttribute("r2"), prRow)
+                    fmRow2 = IIf(.HasAttribute("c2"), .GetAttribute("c2"), prCol)
                     sh = .GetAttribute("sh")
                 End With
                 For i = prRow To fmCol2
