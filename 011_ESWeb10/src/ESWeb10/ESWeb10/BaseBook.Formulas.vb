@@ -322,7 +322,8 @@ Namespace ESWeb10.ESWeb10
             Dim col1, col2, row1, row2, row, col As Integer
             Dim strId As String
 
-            nodes = moFsRoot.SelectNodes("fm/rcs/rc[@sh='" & iSheetNo.ToString & "' and  @r1<=" & rng2.ToString & " and @r2>=" & rng1.ToString & "]")
+            Dim ax As String = IIf(flag = "r", "r", "c")
+            nodes = moFsRoot.SelectNodes("fm/rcs/rc[@sh='" & iSheetNo.ToString & "' and  @" & ax & "1<=" & rng2.ToString & " and (@" & ax & "2>=" & rng1.ToString & " or (not(@" & ax & "2) and @" & ax & "1>=" & rng1.ToString & "))]")
             If nodes.Count = 0 Then
                 Return
             End If
