@@ -19,7 +19,7 @@ Partial Public Class BaseBook
                 Dim tbName As String = IIf(f.BaseType = CESEnum_BaseType.esBase_Pic, "case_pic", "case_link")
                 ' Keeps only entries whose name still appears in this field's column for the same
                 ' kk. Pictures go to case_pic and 温度 fields to case_link.
-                sSql = "delete from " & tbName & " where kk='" & Replace(thisBook.kk, "'", "''") & "' and rtfId='" & f.fldId & "' and name not in (select " & f.LocalName & " from " & t.LocalName & " where kk='" & Replace(thisBook.kk, "'", "''") & "') "
+                sSql = "delete from " & tbName & " where kk='" & Replace(thisBook.kk, "'", "''") & "' and rtfId='" & f.fldId & "' and name not in (select " & f.LocalName & " from " & t.LocalName & " where kk='" & Replace(thisBook.kk, "'", "''") & "' and " & f.LocalName & " is not null) "
                 m_oDba.ExecSql(sSql, oCols, Nothing, False, Nothing)
                 oRecTmp.MoveNext()
             Loop
