@@ -43,7 +43,7 @@ Partial Public Class BaseBook
                     Dim nr_0 As Long
                     nr_0 = IIf(arr(r)(mc1)("mr") Is Nothing, -1, arr(r)(mc1)("mr"))
                     If nr_0 < 0 Then
-                        s0 = arr(r)(mc1)("v").ToString
+                        s0 = Convert.ToString(arr(r)(mc1)("v"))
                     End If
                 End If
                 ' With hasMergeDepend, a run also breaks when the value in column mc1 changes,
@@ -80,7 +80,7 @@ Partial Public Class BaseBook
                     Dim nr_0 As Long
                     nr_0 = IIf(arr(mr1)(c)("mc") Is Nothing, -1, arr(mr1)(c)("mc"))
                     If nr_0 < 0 Then
-                        s0 = arr(mr1)(c)("v").ToString
+                        s0 = Convert.ToString(arr(mr1)(c)("v"))
                     End If
                 End If
                 If String.Compare(sVal, nLastVal) = 0 AndAlso (Not hasMergeDepend OrElse (hasMergeDepend AndAlso String.Compare(s0, nLastVal0) = 0)) Then
@@ -287,7 +287,7 @@ eh:
                 ' Cells holding a merge link ("mr" or "mc") are never cleared or re-processed
                 ' here.
                 If arrCol.ContainsKey("mr") OrElse arrCol.ContainsKey("mc") Then Continue For
-                Dim val As String = arrCol("v")
+                Dim val As String = Convert.ToString(arrCol("v"))
                 ' A cell goes on to ProcOneCell_ only when it has a value to clear, when unlockRng
                 ' is set or when clearDD is set; every other cell is skipped.
                 If clearVal AndAlso val.ToString <> "" Then
