@@ -115,10 +115,10 @@ Partial Public Class BaseBook
          Dim rng As xlRng = t.item(1).rng.Clone
          If t.Style = CESEnum_TabStyle.CresTabStyle_Right Then
             rng.r1 = rng.r1 + vMaxRn
-            rng.r2 = rng.r1 + t.MaxRn
+            rng.r2 = rng.r1 + t.MaxRn - vMaxRn - 1
          ElseIf t.Style = CESEnum_TabStyle.CresTabStyle_Bottom_NoName Then
             rng.c1 = rng.c1 + vMaxRn
-            rng.c2 = rng.c1 + t.MaxRn
+            rng.c2 = rng.c1 + t.MaxRn - vMaxRn - 1
          End If
          Dim ff As New Dictionary(Of String, Integer)
          Rule_clearFlds(ff, t, t.fldsList, Enum_RuleFillOp.clearAll, True, rng, 1, CESEnum_TabStyle.CresTabStyle_Right, False, "")
@@ -135,6 +135,7 @@ Partial Public Class BaseBook
       Using ddRs
          If ddRs.eof Then Exit Sub
          Do While Not ddRs.eof
+            hasBind = False
             ' rn and cn default to 0 when null, which binds the whole field range.
             dd_bindToFld_(ddRs.Fields("rttId"), ddRs.Fields("rtfId") _
                           , ddRs.Fields("rn", 0), ddRs.Fields("cn", 0) _
@@ -169,6 +170,7 @@ Partial Public Class BaseBook
          t = afld.Parent
       Else
          afld = t.item("F" & rtfId)
+         If afld Is Nothing Then Exit Sub
       End If
       Dim rng As xlRng
       rng = afld.rng
