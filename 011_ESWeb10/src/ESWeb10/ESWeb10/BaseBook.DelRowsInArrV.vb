@@ -46,7 +46,7 @@ Partial Public Class BaseBook
             Me.delRc_procNode(oNl, insertAt, CType(lOldR2, Integer), CType(insertRowNum, Integer), "up", True, False, False)
         End If
         '删除区域只有中间部分行的处理
-        oNl = propNode.SelectNodes("c[@" & insertAt & "1>=" & CStr(lOldR2) & "and @" & insertAt & "1<" & CStr(lOldR2 + insertRowNum) & " and @" & insertAt & "2>=" & CStr(lOldR2 + insertRowNum) & "]")
+        oNl = propNode.SelectNodes("Prop[@" & insertAt & "1>=" & CStr(lOldR2) & " and @" & insertAt & "1<" & CStr(lOldR2 + insertRowNum) & " and @" & insertAt & "2>=" & CStr(lOldR2 + insertRowNum) & "]")
         If oNl.Count > 0 Then
             '处理行部分在删除区域
             Me.delRc_procNode(oNl, insertAt, CType(lOldR2, Integer), CType(insertRowNum, Integer), "middle", True, False, False)
@@ -342,7 +342,7 @@ Partial Public Class BaseBook
                 ' at row 2 with rowSpan 6, baseRC 5, delNum 2, this cell mr 2: jj = 6 - 2 - 2 - 1
                 ' = 1 (row 7), and rowSpan becomes 4.
                 jj = rr - PubWeb.getProp(hts, "mr", 0) - delNum - 1
-                rr -= delNum
+                rr -= delNum + Math.Min(jj, 0)
                 If rr > 1 Then
                     pp("rowSpan") = rr
                 Else

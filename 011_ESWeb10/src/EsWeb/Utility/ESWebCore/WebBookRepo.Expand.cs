@@ -555,9 +555,9 @@ namespace EsWeb.Utility.ESWebCore
                         // whose mergedR offset must drop by delNum.
                         int mergedTail = rs - Util.IntVal(c.mergedR) - delNum - 1;
 
-                        // The span shrinks by the deleted count; a span of one or less is stored
-                        // as null, so the cell stops being a merge head.
-                        upcell.rowSpan = (rs -= delNum) <= 1 ? null : rs.ToString();
+                        // The span shrinks by the deleted rows it covers; a span of one or less is
+                        // stored as null, so the cell stops being a merge head.
+                        upcell.rowSpan = (rs -= delNum + Math.Min(mergedTail, 0)) <= 1 ? null : rs.ToString();
                         if (mergedTail > 0)
                         {
                             for (int j = 0; j <= cs; j++)
