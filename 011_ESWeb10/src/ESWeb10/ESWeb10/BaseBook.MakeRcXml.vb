@@ -470,7 +470,7 @@ Namespace ESWeb10.ESWeb10
                                     hasNull = False
                                 Else
                                     If needChkNull AndAlso fEleOld.GetAttribute("nn") = 1 Then
-                                        t_r_c = y.ToString & ":" & x.ToString
+                                        t_r_c = y.ToString & ":" & x.ToString & ":" & fEleOld.GetAttribute("pp")
                                         ' Header cells repeat for every block cell in their row or
                                         ' column. A coordinate already collected for the area is
                                         ' not added again, so it is reported once.
@@ -534,7 +534,7 @@ Namespace ESWeb10.ESWeb10
                         Next
                     Next  'inblock_y = 0 To rowsCellProvided - 1
                     ' Area errors are reported once per table, after all block cells are read.
-                    ' Each entry holds only row and column.
+                    ' Each entry holds row, column and the field's pp.
                     If lvNullRc2 <> "" Then
                         If Not hasError Then
                             hasError = True
@@ -548,8 +548,8 @@ Namespace ESWeb10.ESWeb10
                             row1.Add("r", Split(arrTmp1(nullIdx), ":")(0))
                             row1.Add("c", Split(arrTmp1(nullIdx), ":")(1))
                             row1.Add("err", "*")
-                            If fEleOld.GetAttribute("pp") <> "" Then
-                                row1.Add("pp", fEleOld.GetAttribute("pp"))
+                            If Split(arrTmp1(nullIdx), ":")(2) <> "" Then
+                                row1.Add("pp", Split(arrTmp1(nullIdx), ":")(2))
                             End If
                             errSpec.Add(row1)
                         Next
