@@ -552,7 +552,9 @@ Partial Public Class BaseBook
             hInfo.Add("DisplayHeader", dispOuterBorder)
             ''add on 20120111 增加存储:沉淀sheet的表格线是否显示
             dispOuterBorder = True
-            dispOuterBorder = (DirectCast(shNode.GetElementsByTagName("standard").Item(0), XmlElement).GetAttribute("gridline") = 1)
+            If shNode.ChildNodes.Count > 0 Then
+                dispOuterBorder = (DirectCast(shNode.GetElementsByTagName("standard").Item(0), XmlElement).GetAttribute("gridline") = 1)
+            End If
             hInfo.Add("DisplayGridline", dispOuterBorder)
 
             ' These defaults are used when the sheet node has no children.
