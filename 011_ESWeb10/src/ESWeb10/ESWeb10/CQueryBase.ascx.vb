@@ -60,10 +60,11 @@ Public Partial Class Uo_Pagination
         Me.PageIndex = pageIndex
         Me.RecordCount = recordCount
 
-        ' Only the local parameter is adjusted here; the stored PageIndex keeps the value passed
-        ' in.
+        ' An index past the last page is brought back to the last page; the stored PageIndex is
+        ' never set below 0.
         If pageIndex + 1 > pageCount Then
             pageIndex = pageCount - 1
+            Me.PageIndex = Math.Max(pageIndex, 0)
         End If
 
         SetButtonStatus()
