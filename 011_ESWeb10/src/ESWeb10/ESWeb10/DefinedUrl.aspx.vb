@@ -62,7 +62,7 @@ Partial Public Class DefinedUrl
             cboIsOpen.Items.Add(mRm.GetString("S00491"))
             cboIsOpen.Items.Add(mRm.GetString("S00492"))
 
-            If Request.QueryString("sType").Trim() <> "" Then
+            If ("" & Request.QueryString("sType")).Trim() <> "" Then
                 hidsType.Value = Request.QueryString("sType").Trim()
 
                 ' Clearing these hidden fields makes the later save take the add path with no
@@ -76,7 +76,7 @@ Partial Public Class DefinedUrl
                     hidTmpClassId.Value = ""
                     ShowAcl()
                 ElseIf hidsType.Value = "EditRs" Then
-                    If Request.QueryString("sUrlID").Trim() <> "" Then
+                    If ("" & Request.QueryString("sUrlID")).Trim() <> "" Then
                         hidLinkid.Value = Request.QueryString("sUrlID").Trim()
                     Else
                         errWindow.errDebug(Me, 3859, mRm.GetString("S00062"), True)
@@ -85,12 +85,12 @@ Partial Public Class DefinedUrl
                     End If
                     ' The list page and sort order are kept in hidden fields so they survive the
                     ' postbacks.
-                    If Request.QueryString("sSendDgridCurPage").Trim() <> "" Then
+                    If ("" & Request.QueryString("sSendDgridCurPage")).Trim() <> "" Then
                         hidDridCurPage.Value = Server.UrlDecode(Request.QueryString("sSendDgridCurPage").Trim())
                     Else
                         hidDridCurPage.Value = ""
                     End If
-                    If Request.QueryString("sSendDgridSortExp").Trim() <> "" Then
+                    If ("" & Request.QueryString("sSendDgridSortExp")).Trim() <> "" Then
                         hidDridSortExp.Value = Server.UrlDecode(Request.QueryString("sSendDgridSortExp").Trim())
                     Else
                         hidDridSortExp.Value = ""
@@ -336,6 +336,11 @@ Partial Public Class DefinedUrl
         ' a new entry starts from an empty object.
         If Not String.IsNullOrEmpty(hidLinkid.Value) Then
             linkInfo = lnkRepo.GetOne(CInt(hidLinkid.Value))
+            If lnkRepo.ErrNumber <> 0 Then
+                clearData()
+                errWindow.errDebug(Me, lnkRepo.ErrNumber, lnkRepo.ErrDescription, True)
+                Return
+            End If
         End If
         With linkInfo
             .Name = sUrlName
