@@ -221,12 +221,15 @@ Namespace ESWeb10.ESWeb10
                 End If
 
                 iCnt = oOuterLink.Count
-                ' With no links, the grid is bound empty and the method returns before PageCount
-                ' and the pager labels are set. btnGo_Click relies on PageCount being Nothing in
-                ' this case.
+                ' With no links, the grid is bound empty and paging is reset to a single empty
+                ' page before the method returns.
                 If iCnt = 0 Then
                     oOuterLink = Nothing
                     dbGrid.DataBind()
+                    lblRecordNum.Text = 0
+                    Me.ViewState("PageCount") = 1
+                    Me.ViewState("CurrentPageIndex") = 0
+                    ShowButton()
                     Exit Sub
                 End If
                 Dim eOneRecord As XmlElement
