@@ -162,7 +162,7 @@ Partial Class Appfunc_Doing
         ' Without a connection in Session, the page reports the error and binds nothing. Binding
         ' expressions run only when mRm is set.
         If Session("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("S00272"), True)
+            errWindow.errDebug(Me, 3859, If(mRm Is Nothing, "", mRm.GetString("S00272")), True)
             If Not mRm Is Nothing Then
                 Me.Page.DataBind()
             End If
@@ -351,6 +351,7 @@ Partial Class Appfunc_Doing
             lblRecordNum.Text = 0
             ViewState("PageCount") = 1
             ViewState("CurrentPageIndex") = 0
+            ShowButton()
             Return
         End Try
 
