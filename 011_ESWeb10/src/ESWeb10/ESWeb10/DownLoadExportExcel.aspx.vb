@@ -61,6 +61,7 @@ Partial Public Class DownLoadExportExcel
 
                 Next
             Catch ex As Exception
+                Throw
 
             Finally
                 s.Finish()
@@ -72,7 +73,7 @@ Partial Public Class DownLoadExportExcel
             zipFileName = Pubfunc.GetPureFileName(strZipPath, "")
         End If
 
-        Response.AddHeader("Content-Type", "application:octet-stream;")
+        Response.AddHeader("Content-Type", "application/octet-stream;")
         Response.AddHeader("Content-Disposition", "attachment;filename=" + Server.UrlEncode(zipFileName))
         Response.ContentEncoding = System.Text.Encoding.Default
         Response.WriteFile(strZipPath)

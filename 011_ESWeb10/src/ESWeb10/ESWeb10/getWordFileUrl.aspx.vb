@@ -198,7 +198,7 @@ Namespace ESWeb10.ESWeb10
                 End Select
 
 
-                Response.AddHeader("Content-Type", "application:octet-stream;")
+                Response.AddHeader("Content-Type", "application/octet-stream;")
                 ' The name is URL-encoded so that non-ASCII characters survive in the header.
                 Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(exportName))
 
