@@ -326,7 +326,7 @@ Namespace ESWeb10.ESWeb10
                 oCIdxFrom = -1
                 oCIdxTo = -1
                 For i = 0 To (pcNode.GetAttribute("c1_n") - pcNode.GetAttribute("c1"))
-                    If pcNode.GetAttribute("c1") + i <= c And c <= (pcNode.GetAttribute("c1_n") + i) Then
+                    If pcNode.GetAttribute("c1") + i <= c And c <= (pcNode.GetAttribute("c2") + i) Then
                         If oCIdxFrom = -1 Then
                             oCIdxFrom = i
                         End If
@@ -1474,7 +1474,7 @@ Implement_Style:
                         End If
                     End If
                     If vCurChanged Then
-                        lngMaxC = arrR.Count - 1
+                        lngMaxC = arrR(pR1).Count - 1
                         If pC1 > lngMaxC OrElse pC2 > lngMaxC Then
                             pC1 = oPcNode.GetAttribute("c1")
                             pC2 = oPcNode.GetAttribute("c2")
@@ -1542,7 +1542,7 @@ Implement_Style:
                             ElseIf blnCheckStr Then
                                 strV = """" + instead(strV, 2) + """"
                             End If
-                            If Not (lngStrType = 3 AndAlso CBool(vv("mc") OrElse vv("mr")) > 0) Then
+                            If Not (lngStrType = 3 AndAlso (vv("mc") Or vv("mr")) > 0) Then
                                 strR2 &= "," + strV
                             End If
                         Next
