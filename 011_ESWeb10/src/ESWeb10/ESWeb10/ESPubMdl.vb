@@ -378,7 +378,7 @@ L0:
         Public Overloads Shared Function clearDblMarks(ByVal result As String, Optional ByVal useBy As String = "") As String
             result = Trim(result)
             If Len(result) = 0 Then clearDblMarks = "" : Exit Function
-            If Left(result, 1) = """" And Right(result, 1) = """" Then
+            If Len(result) >= 2 And Left(result, 1) = """" And Right(result, 1) = """" Then
                 result = Mid(result, 2, Len(result) - 2)
             End If
             If IsNumeric(result) Then
