@@ -301,7 +301,7 @@ Partial Class index
         loginInfo.port = WebPubFunc.GetSettings("Port", "7777")
         loginInfo.pwd = sPwd
         loginInfo.server = sServer
-        loginInfo.uidMatchedByFp = 0
+        loginInfo.uidMatchedByFp = uidMatchedByFp
         loginInfo.userVerifyLevel = 0
         loginInfo.verCode = smsVerCode
         isSuccess = ohm.GetInitConn(loginInfo, ret, oSt)
@@ -354,6 +354,8 @@ Partial Class index
                 Exit Sub
             End If
         End If
+        thisConn.m_stateForEsCore3 = oSt
+        Session("conn") = thisConn
         Dim ohu As ESUserRepo
         ohu = New ESUserRepo()
         ohu.Connect(oSt, "", "")
@@ -390,6 +392,7 @@ Partial Class index
                 doError(res.S00023 + res.S00636)
                 chkOtpAuth.Checked = True
                 txtOtpAuth.Style("display") = ""
+                EsWebCore.logout(Session)
                 Exit Sub
             End If
 
@@ -397,6 +400,7 @@ Partial Class index
             iRet = OtpAuth(sUid, sOtpPwd, cfgFileFullpath)
             If iRet <> 0 Then
                 doError(res.S00023 + rmFunc(res.S00637, iRet))
+                EsWebCore.logout(Session)
                 Exit Sub
             End If
 
@@ -547,9 +551,10 @@ Partial Class index
             Exit Sub
         End If
 
-        sHtml.Append("<table>")
         If nListNums < 9 Then
             sHtml.Append("<table style='width:100%;'>")
+        Else
+            sHtml.Append("<table>")
         End If
         For I As Integer = 0 To nListNums - 1
             Dim oRec As ESNotice
@@ -562,10 +567,11 @@ Partial Class index
                 sTitle = sTitle.Substring(0, 49) & "..."
             End If
             sDate = oRec.CreTime.Date
+            sTitle = System.Web.HttpUtility.HtmlEncode(sTitle)
             If sTitle.Length = 0 Then sTitle = "&nbsp;&nbsp;&nbsp;&nbsp;"
 
-            sHtml.Append(String.Format("<tr><td  height='10' class='topiccontent'><h4>({4})&nbsp;·<a href='Appfunc/notice1.aspx?id={0}&rcid={1}&DB={2}' target=_blank>{3}</a></h4></td>" _
-                                     , sId, sRcId, sDb1, sTitle, sDate))
+            sHtml.Append(String.Format("<tr><td  height='10' class='topiccontent'><h4>({4})&nbsp;·<a href='Appfunc/notice1.aspx?id={0}&rcid={1}&DB={2}' target=_blank>{3}</a></h4></td></tr>" _
+                                     , System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.UrlEncode(sId)), System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.UrlEncode(sRcId)), System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.UrlEncode(sDb1)), sTitle, System.Web.HttpUtility.HtmlEncode(sDate)))
 
             If I >= 6 Then
                 Exit For
@@ -591,7 +597,7 @@ Partial Class index
             errDebug(Me, 24584, mRm.GetString("S24584"), True)
             Valid = False
         ElseIf txtDB.Text.Trim = "" Then
-            errDebug(Me, 24584, mRm.GetString("S24585"), True)
+            errDebug(Me, 24585, mRm.GetString("S24585"), True)
             Valid = False
         Else
             Dim strinnerScript As String
