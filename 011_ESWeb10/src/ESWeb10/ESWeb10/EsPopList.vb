@@ -162,7 +162,7 @@ Namespace ESWeb10.ESWeb10
                     End If
                 Next
                 If String.IsNullOrEmpty(fillFld) Then
-                    fillFld = a_oList.ListFld(1).FldId & "->" & m_oF.Id
+                    fillFld = a_oList.ListFld(0).FldId & "->" & m_oF.Id
                 End If
             End If
 
@@ -317,12 +317,14 @@ Namespace ESWeb10.ESWeb10
             oTree = m_oTreeRepo.GetOne(treeId)
             If m_oTreeRepo.ErrNumber <> 0 Then
                 m_err.CheckExecIsOk(m_oTreeRepo, "")
+                Return
             End If
             dba = DBHelper.CreateDba2Local(thisConn.localDBKey, "")
             ' The tree is copied into the local table Tree_<id> before k, v and fk are read from
             ' it.
             If Not m_oTreeRepo.CreateLocalData(thisConn.localDBKey, oTree, errstr, "", "", Nothing) Then
                 m_err.CheckExecIsOk(m_oTreeRepo, "")
+                Return
             End If
             rsEx = dba.SelectTable("Tree_" & oTree.Id, "k,v,fk", params, Nothing, Nothing, Nothing)
             Using rsEx
@@ -627,6 +629,7 @@ Namespace ESWeb10.ESWeb10
             ' root segment counts as no selection and clears the tree filter.
             If Not String.IsNullOrEmpty(treeName) AndAlso Not (Split(treeName, "--").Length = 1 AndAlso treeName.Split("|"c)(0) = m_oRm.GetString("S00107")) Then
                 tFN = Split(treeName, "--")
+                m_oTreeFilter.CondList.Clear()
                 oCond = New CESType_DataFilterCondItem
                 If a_oList.HasGrp Then
                     oGrpFlds = Split(m_sGrpFlds, ",")
