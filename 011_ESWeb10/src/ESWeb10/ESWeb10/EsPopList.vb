@@ -435,8 +435,8 @@ Namespace ESWeb10.ESWeb10
                         End If
                         ' Multiple values come joined by "#####". Value k goes into record row
                         ' k+1, and rows are created as needed. "a#####b" fills rows 1 and 2 and
-                        ' sets rn to 2. A value that starts with "#####" is kept whole.
-                        If sv.IndexOf("#####") > 0 Then '多值 v2#####v2.1#####v2.2 ...
+                        ' sets rn to 2.
+                        If sv.IndexOf("#####") >= 0 Then '多值 v2#####v2.1#####v2.2 ...
                             Dim vt As Object() = System.Text.RegularExpressions.Regex.Split(sv, "#####")
                             Dim k As Long
                             For k = 0 To vt.Length - 1

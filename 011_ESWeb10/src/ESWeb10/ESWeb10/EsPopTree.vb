@@ -253,6 +253,10 @@ Namespace ESWeb10.ESWeb10
                     Next
                 End If
 
+                If m_oF Is Nothing Then
+                    m_err.SetError(-250, "F" & msRtfId & " not found")
+                    Return False
+                End If
                 ''遍历  数据库-表-字段-字段标准 表，可能有多个 字段标准
                 m_iRetType = m_oF.FldStdList.Item(0).TreeRtnType
                 m_oFldStd = m_oF.FldStdList.Item(0)
@@ -294,6 +298,7 @@ Namespace ESWeb10.ESWeb10
                 '把Tree的 记录集内容 放到本地临时表中，以便动态添加树节点 
                 If Not m_oTreeRepo.CreateLocalData(thisConn.localDBKey, oTree, m_iNodeCount, thisBook.RtId, thisBook.kk) Then
                     m_err.CheckExecIsOk(m_oTreeRepo.ErrNumber, m_oTreeRepo.ErrDescription)
+                    Return False
                 End If
 
                 Return True
@@ -383,7 +388,7 @@ Namespace ESWeb10.ESWeb10
                         Else
                             sPv = ""
                         End If
-                        If sPv.IndexOf("#####") > 0 Then
+                        If sPv.IndexOf("#####") >= 0 Then
                             Dim arrV As String() = System.Text.RegularExpressions.Regex.Split(sPv, "#####")
                             Dim j As Long
                             For j = 0 To arrV.Length - 1
