@@ -265,7 +265,7 @@ Namespace ESWeb10.ESWeb10
 
                 Dim oESRtTables As New ESRtTables
                 Dim oESRtTableRepo As New ESRtTableRepo
-                oESRtTableRepo.GetAll_Local(thisBook.RtId, thisConn.localDba)
+                oESRtTables = oESRtTableRepo.GetAll_Local(thisBook.RtId, thisConn.localDba)
 
                 Dim tabCount As Integer = oESRtTables.Count
                 For i As Integer = 0 To tabCount - 1
@@ -281,10 +281,9 @@ Namespace ESWeb10.ESWeb10
                     End If
                 Next
                 delLocalTabBykk(DelBookID, thisBook.kk, thisConn.localDba)
+                thisConn.localDba.CommitTrans()
             Catch ex As Exception
                 thisConn.localDba.RollbackTrans()
-            Finally
-                thisConn.localDba.CommitTrans()
             End Try
         End Sub
 
