@@ -38,7 +38,7 @@ Partial Public Class ExcelView
     End Function
 
     Shared Function GetCellHeightHasRowspan(ByVal r1 As Integer, ByVal r2 As Integer, ByVal rowsHidden As Dictionary(Of Integer, Integer), ByRef rowsNotstd As Dictionary(Of Integer, Integer), ByVal stdHeight As Double)
-        Dim ret As Integer = 0
+        Dim ret As Double = 0
         For c As Integer = r1 To r2
             ret += GetRowHeight(c, rowsHidden, rowsNotstd, stdHeight)
         Next
@@ -284,7 +284,7 @@ Partial Public Class ExcelView
         End If
 
         hrefT &= " >"
-        hrefT &= oCell("txt") & "</a>"
+        hrefT &= HttpUtility.HtmlEncode(CStr(oCell("txt"))) & "</a>"
 
         Return hrefT
     End Function
@@ -295,10 +295,10 @@ Partial Public Class ExcelView
         Dim hrefT As String = "<a href='"
         Dim cssN As String
         Dim v As String = PubWeb.getProp(oCell, "v", "")
-        If Not System.Text.RegularExpressions.Regex.IsMatch(v.ToLower, "http:|https:|ftp:|mailto:") Then
+        If Not System.Text.RegularExpressions.Regex.IsMatch(v.ToLower, "^(http:|https:|ftp:|mailto:)") Then
             v = IIf(v.IndexOf("@") > 0, "mailto:", "http://") & v
         End If
-        hrefT &= v
+        hrefT &= HttpUtility.HtmlAttributeEncode(v)
         hrefT &= "'"
 
         hrefT &= " Target='_blank'"
@@ -315,7 +315,7 @@ Partial Public Class ExcelView
         End If
 
         hrefT &= " >"
-        hrefT &= oCell("txt") & "</a>"
+        hrefT &= HttpUtility.HtmlEncode(CStr(oCell("txt"))) & "</a>"
 
         Return hrefT
     End Function
@@ -353,7 +353,7 @@ Partial Public Class ExcelView
                     divStyle = divStyle & "class='" & divClssName & "'"
                 End If
             Else
-                divStyle = " class='" & PubWeb.GetCssClsHeightName(rowsNotstd(r)) & "-div "
+                divStyle = " class='" & PubWeb.GetCssClsHeightName(If(rowsNotstd.ContainsKey(r), rowsNotstd(r), stdHeight)) & "-div "
                 If divClssName.Length > 0 Then
                     divStyle = divStyle & divClssName
                 End If
