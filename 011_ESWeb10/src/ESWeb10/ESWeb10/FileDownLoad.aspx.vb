@@ -44,7 +44,7 @@ Public Class FileDownLoad
         REM I/0 operation aborted错误因为禁止IE将IE的安全选中改为默认即可解决
 
 
-        Response.AddHeader("Content-Type", "application:octet-stream;")
+        Response.AddHeader("Content-Type", "application/octet-stream;")
         REM 不包括路径名的文件名
         REM bug 0008256: [F0010074](系统管理)非系统管理员用户可以通过构造url下载任意文件
         Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(strFiles.Substring(strFiles.LastIndexOf("/") + 1)))
