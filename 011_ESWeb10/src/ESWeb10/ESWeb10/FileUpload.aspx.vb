@@ -99,7 +99,7 @@ Partial Public Class FileUpload
         str = "<script type='text/javascript' language=""javascript"">"
         strName = ""
         strTemp = msUrl
-        str += "feedback("""", """ & sRandomFileName & """, """ & msOpType & """, """ & strTemp & """);"
+        str += "feedback("""", """ & HttpUtility.JavaScriptStringEncode(sRandomFileName) & """, """ & msOpType & """, """ & HttpUtility.JavaScriptStringEncode(strTemp) & """);"
         str += "</script>"
 
         ClientScript.RegisterStartupScript(Me.GetType(), "upload_notifier", str)
@@ -163,6 +163,7 @@ Partial Public Class FileUpload
                 sTempFileType = Mid(sTempFileName, InStrRev(sTempFileName, ".") + 1)
                 strFileName = sRandomFileName & "_" & sTempFileName
                 sTempFilePath = chartFilePath(strFileName)
+                If sTempFilePath IsNot Nothing AndAlso isServerExecutable(sTempFilePath) Then sTempFilePath = Nothing
                 If sTempFilePath IsNot Nothing Then
                     File1.PostedFile.SaveAs(sTempFilePath)
                 End If
@@ -184,9 +185,9 @@ Partial Public Class FileUpload
                     End If
 
                     If ConfigurationManager.AppSettings("LinkURLEncode") Is Nothing OrElse ConfigurationManager.AppSettings("LinkURLEncode") = "1" Then
-                        sInfo += "feedback("""", """ + Server.UrlPathEncode(strFileName) + """, """ & msOpType & """,""" & sTempFileName & """,""" & CStr(pic_w) & """,""" & CStr(pic_h) & """);"
+                        sInfo += "feedback("""", """ + HttpUtility.JavaScriptStringEncode(Server.UrlPathEncode(strFileName)) + """, """ & msOpType & """,""" & HttpUtility.JavaScriptStringEncode(sTempFileName) & """,""" & CStr(pic_w) & """,""" & CStr(pic_h) & """);"
                     Else
-                        sInfo += "feedback("""", """ + strFileName + """, """ & msOpType & """,""" & sTempFileName & """,""" & CStr(pic_w) & """,""" & CStr(pic_h) & """);"
+                        sInfo += "feedback("""", """ + HttpUtility.JavaScriptStringEncode(strFileName) + """, """ & msOpType & """,""" & HttpUtility.JavaScriptStringEncode(sTempFileName) & """,""" & CStr(pic_w) & """,""" & CStr(pic_h) & """);"
                     End If
 
                 Else
@@ -243,6 +244,13 @@ Partial Public Class FileUpload
 
     End Function
 
+
+    Private Function isServerExecutable(ByVal path As String) As Boolean
+        Dim sExt As String = System.IO.Path.GetExtension(path.TrimEnd("."c, " "c)).ToLowerInvariant()
+        Dim arrExt() As String = {".asp", ".aspx", ".asa", ".asax", ".ascx", ".ashx", ".asmx", ".axd", ".cdx", ".idc", _
+            ".cshtml", ".vbhtml", ".svc", ".soap", ".rem", ".shtml", ".shtm", ".stm", ".master", ".php", ".xamlx", ".xoml"}
+        Return Array.IndexOf(arrExt, sExt) >= 0
+    End Function
 
     Private Function chartFilePath(ByVal name As String) As String
         Dim sBase As String = System.IO.Path.GetFullPath(Server.MapPath("..") & "\chart\")
