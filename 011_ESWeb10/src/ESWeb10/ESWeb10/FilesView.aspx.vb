@@ -87,6 +87,7 @@ Partial Public Class FilesView
             End Try
         End If
 
+        If (Not File.Exists(objFile)) Then Return
         zipObj = New ZipFile(objFile)
         Dim i = 0
         For i = 0 To zipObj.Count - 1
@@ -96,6 +97,7 @@ Partial Public Class FilesView
                 zEntry = Nothing
             End If
         Next
+        zipObj.Close()
     End Sub
 
     Private Function ToFileSizeString(ByVal size As Long) As String
@@ -145,6 +147,13 @@ Partial Public Class FilesView
         If pictureFile.Length > 100 Then pictureFile = pictureFile.Substring(0, 100 - strUnzipFolder.Length - 3) + "..."
 
         folderPath = Server.MapPath(path) + "\"
+        If Not IsInsideFolder(Server.MapPath("../chart/" & thisConn.m_stateForEsCore3.loginInfo.sesId), CStr(folderPath)) Then
+            Response.Clear()
+            Response.Write(New JavaScriptSerializer().Serialize(New With {.result = False, .msg = ""}))
+            Response.Flush()
+            Response.End()
+            Return
+        End If
         fileSrc = "../chart/" + fileName + ".zip"
         fileSrc = Server.MapPath(fileSrc)
         tmpFile = ZipFile.Create(fileSrc)
@@ -230,6 +239,14 @@ Partial Public Class FilesView
         Dim path As String = "../chart/" & thisConn.m_stateForEsCore3.loginInfo.sesId & "/" & kk & "_" & ps
         Dim filePost As HttpPostedFile = Request.Files(0)
         Dim objDir = Server.MapPath(path)
+        Dim fileExt As String = System.IO.Path.GetExtension(System.IO.Path.GetFileName(filePost.FileName).TrimEnd("."c, " "c)).ToLowerInvariant()
+        If Not IsInsideFolder(Server.MapPath("../chart/" & thisConn.m_stateForEsCore3.loginInfo.sesId), objDir) OrElse Array.IndexOf(New String() {".aspx", ".asp", ".asmx", ".ashx", ".ascx", ".asax", ".axd", ".svc", ".config", ".cshtml", ".vbhtml", ".master", ".rem", ".soap"}, fileExt) >= 0 Then
+            Response.Clear()
+            Response.Write(New JavaScriptSerializer().Serialize(New With {.result = False}))
+            Response.Flush()
+            Response.End()
+            Return
+        End If
 
         If (Not Directory.Exists(objDir)) Then
             Directory.CreateDirectory(objDir)
