@@ -4,6 +4,7 @@ Imports ESCore3
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
+Imports System.Text.RegularExpressions
 
 Namespace ESWeb10.ESWeb10
 Public Class GlobalInfo
@@ -106,8 +107,8 @@ Public Class GlobalInfo
     End Sub
 
     Private Function Valid() As Boolean
-        ' An empty account is accepted. Any other value must pass IsNumeric.
-        If txtBankAccount.Value <> "" And Not IsNumeric(txtBankAccount.Value) Then
+        ' An empty account is accepted. Any other value must consist only of the digits 0 to 9.
+        If txtBankAccount.Value <> "" And Not Regex.IsMatch(txtBankAccount.Value, "\A[0-9]+\z") Then
             '银行账号必须为半角数字
             errWindow.errDebug(Me, 651, mRm.GetString("S00651"), True)
             Return False
