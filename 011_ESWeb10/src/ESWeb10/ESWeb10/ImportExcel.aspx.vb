@@ -93,13 +93,13 @@ Public Class ImportExcel
         ' Flag "Q" stamps today and the logged-in user. Any other flag takes the fill date and
         ' filler of the stored case. Either way the dashes are removed from the date text.
         If sFlag = "Q" Then
-            sDate = Replace(DateValue((Today)), "-", "")
+            sDate = Replace(Replace(DateValue((Today)), "-", ""), Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator, "")
             sFilter = thisConn.m_stateForEsCore3.loginInfo.userName
         Else
             oCmCase = New cRepCaseRepo
             oCmCase.Connect(thisConn.m_stateForEsCore3, "", "")
             oRcDate = oCmCase.GetOne(wiId)
-            sDate = Replace(DateValue(oRcDate.FillDate), "-", "")
+            sDate = Replace(Replace(DateValue(oRcDate.FillDate), "-", ""), Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator, "")
             sFilter = oRcDate.Filler.UserName
         End If
 
@@ -220,11 +220,11 @@ Public Class ImportExcel
             Return sPicFileName
         Else
             Try
-                ' Links match by prefix and return the full path of the first hit. A lookup error
+                ' Links match by prefix and return the file name of the first hit. A lookup error
                 ' and no match both return Nothing.
                 Dim arr1 = System.IO.Directory.GetFiles(sPath, no & "*.*")
                 If arr1.Length > 0 Then
-                    Return arr1(0)
+                    Return System.IO.Path.GetFileName(arr1(0))
                 End If
             Catch ex As Exception
             End Try
