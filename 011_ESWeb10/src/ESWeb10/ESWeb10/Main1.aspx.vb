@@ -182,14 +182,14 @@ Partial Public Class Main1
             End If
 
         End If
-        strt = strt + " WorkBook_init(" + Me.PanelTotal.Controls.Count.ToString + "," + txtCurSheet.Value + "," + nMoveDire.ToString() + ");"
+        strt = strt + " WorkBook_init(" + Me.PanelTotal.Controls.Count.ToString + "," + CInt(Val(txtCurSheet.Value)).ToString + "," + nMoveDire.ToString() + ");"
         strt = strt & "</script>"
         ClientScript.RegisterStartupScript(Me.GetType(), "test", strt)
 
 
         strt = "<script type='text/javascript' language='javascript'>"
         Dim cssFilePath As String = "../tmpStyles/" & Me.hidCssFile1.Value
-        strt = strt + "(document.createStyleSheet) ? document.createStyleSheet(""" & cssFilePath & """) : jQuery('<link rel=""stylesheet"" type=""text/css"" href=""" & cssFilePath & """ />').appendTo('head');"
+        strt = strt + "(document.createStyleSheet) ? document.createStyleSheet(""" & HttpUtility.JavaScriptStringEncode(cssFilePath) & """) : jQuery('<link rel=""stylesheet"" type=""text/css"" href=""" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlAttributeEncode(cssFilePath)) & """ />').appendTo('head');"
         strt = strt & "</script>"
         ClientScript.RegisterClientScriptBlock(Me.GetType(), "css", strt)
 
@@ -521,11 +521,11 @@ Partial Public Class Main1
 
     Public Sub forbidCopy()
         Dim sAtt = CType(Me.FindControl("Form1"), HtmlControls.HtmlForm).Attributes
-        sAtt.Add("oncontextmenu", "function(e){e.preventDefault();}")
-        sAtt.Add("onselectstart", "function(e){toolbar1.items.get(""tbtn_print"").focus();e.preventDefault();}")
-        sAtt.Add("oncopy", "function(e){e.preventDefault();}")
-        sAtt.Add("oncut", "function(e){e.preventDefault();}")
-        sAtt.Add("onkeydown", "function(e){toolbar1.items.get(""tbtn_print"").focus();e.preventDefault();}")
+        sAtt.Add("oncontextmenu", "return false;")
+        sAtt.Add("onselectstart", "toolbar1.items.get(""tbtn_print"").focus();return false;")
+        sAtt.Add("oncopy", "return false;")
+        sAtt.Add("oncut", "return false;")
+        sAtt.Add("onkeydown", "toolbar1.items.get(""tbtn_print"").focus();return false;")
         sAtt = Nothing
         Dim ostr As String = ""
         ostr += "<script type='text/javascript' language='javascript' FOR=document EVENT=oncontextmenu>"
@@ -579,16 +579,18 @@ Partial Public Class Main1
 
         If Not System.IO.File.Exists(fileName) Then
             Do
+                Application.Lock()
                 If Not CType(Application("WritingCssFiles"), Hashtable).ContainsKey(fileName) Then
                     If bWrittingOuter = True Then
+                        Application.UnLock()
                         Exit Do
                     Else
-                        Application.Lock()
                         CType(Application("WritingCssFiles"), Hashtable).Add(fileName, Now)
                         Application.UnLock()
                         Exit Do
                     End If
                 Else
+                    Application.UnLock()
                     Threading.Thread.Sleep(1000)
                     bWrittingOuter = True
                 End If
@@ -597,7 +599,14 @@ Partial Public Class Main1
             If bWrittingOuter = True Then
                 Return True
             Else
-                sw = System.IO.File.CreateText(fileName)
+                Try
+                    sw = System.IO.File.CreateText(fileName)
+                Catch
+                    Application.Lock()
+                    CType(Application("WritingCssFiles"), Hashtable).Remove(fileName)
+                    Application.UnLock()
+                    Throw
+                End Try
             End If
 
         Else
@@ -680,9 +689,14 @@ Partial Public Class Main1
 
             End If
         Catch ex As Exception
-        Finally
-            sw.Flush()
             sw.Close()
+            sw = Nothing
+            System.IO.File.Delete(fileName)
+        Finally
+            If sw IsNot Nothing Then
+                sw.Flush()
+                sw.Close()
+            End If
             sw = Nothing
             Application.Lock()
             CType(Application("WritingCssFiles"), Hashtable).Remove(fileName)
@@ -1575,10 +1589,13 @@ Partial Public Class Main1
                     Dim newpath As String = Path.Substring(0, Path.IndexOf(ext)) + "_1" + ext
                     Dim bitmap As System.Drawing.Bitmap
                     bitmap = System.Drawing.Bitmap.FromFile(Path)
-                    bitmap.MakeTransparent()
+                    Try
+                        bitmap.MakeTransparent()
 
-                    bitmap.Save(newpath)
-                    bitmap.Dispose()
+                        bitmap.Save(newpath)
+                    Finally
+                        bitmap.Dispose()
+                    End Try
                     File.Delete(Path)
                     File.Move(newpath, Path)
 
@@ -1666,7 +1683,7 @@ Partial Public Class Main1
             dx.Item("Id") = oRulesId(i)
             dx.Item("Name") = oRulesNames(i)
             dx.Item("RuleType") = oRuleTypes(i)
-            dx.Item("RuleDesc") = oRuleDesc(i)
+            dx.Item("RuleDesc") = If(oRuleDesc IsNot Nothing, oRuleDesc(i), "")
             dx.Item("AppHide") = oRuleAppHide(i)
             dt.Rows.Add(dx)
         Next
