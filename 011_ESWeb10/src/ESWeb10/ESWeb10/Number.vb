@@ -8,25 +8,27 @@ Public Class Number
             Return m_V
         End If
         Dim ary() As String
-        ' Only the text before the first semicolon is kept when that text is not empty.
-        Dim M As Match = Regex.Match(sNfl, "^([^;]+);")
+        ' A single trailing semicolon after non-empty text is dropped.
+        Dim M As Match = Regex.Match(sNfl, "^([^;]+);$")
         If M.Success Then
             sNfl = M.Groups(1).ToString
         End If
-        ' Drops "_" with the character after it and every "*", so neither shows in the output.
-        sNfl = Regex.Replace(sNfl, "(_.?)|(\**)", "") ' Remove format padding
+        ' Drops "_" with the character after it, every "*" and bracketed colours or conditions such
+        ' as [Red], so none shows in the output.
+        sNfl = Regex.Replace(sNfl, "(_.?)|(\[[^\]]*\])|(\**)", "") ' Remove format padding
         sNfl = Regex.Replace(sNfl, "^\s+|\s+$", "") ' Trim
         ary = sNfl.Split(";")
         If ary.Length = 1 Then
             Return createTerminalFormat(m_V, sNfl) ' Plain
         ElseIf ary.Length = 2 Then
             If m_V < 0 Then
-                Return numberFormat(m_V, ary(1)) ' Negative format for negative value
+                Return numberFormat(CStr(-CDbl(m_V)), ary(1)) ' Negative format for the value's magnitude
             End If
             Return numberFormat(m_V, ary(0)) ' Positive or zero format for positive value
-        ElseIf ary.Length = 3 Then
+        ElseIf ary.Length >= 3 Then
+            ' A fourth section, for text, is not used for numbers.
             If m_V < 0 Then
-                Return numberFormat(m_V, ary(1)) ' Negative format for negative value
+                Return numberFormat(CStr(-CDbl(m_V)), ary(1)) ' Negative format for the value's magnitude
             ElseIf m_V = 0 Then
                 Return numberFormat(m_V, ary(2)) ' Zero format for zero value
             End If
@@ -235,6 +237,13 @@ Public Class Number
         rv.r = ""
         rv.s = ""
         Dim sign As String = ""
+
+        If CDbl(val) = 0 Then
+            rv.l = "".PadLeft(ldigits, "0")
+            rv.r = "".PadLeft(rdigits, "0")
+            rv.s = IIf(showsign, "+", "") & "".PadLeft(scidigits, "0")
+            Return rv
+        End If
 
         ' Worked example: 12345 with one left and two right digits gives "12345." after zeros are
         ' trimmed.
