@@ -13,7 +13,9 @@ Partial Public Class ProcStateTree_
             hidUserId.Value = thisConn.m_stateForEsCore3.loginInfo.userId
 
             '传了undo，跳到哪？
-            If Request.UrlReferrer.ToString.ToLower.Contains("appfunc/havedone.aspx") Then
+            If Request.UrlReferrer Is Nothing Then
+                ' No referrer: aepUrl stays unset.
+            ElseIf Request.UrlReferrer.ToString.ToLower.Contains("appfunc/havedone.aspx") Then
                 ' The return page is chosen from the referrer and kept in ViewState so it survives
                 ' to the redo postback. Any other referrer leaves it unset, and redo then
                 ' navigates the parent window.
