@@ -124,7 +124,7 @@ Partial Class RequestUrl_customLogin
             reConn.errTimes = 0
             reConn.hostname = Request.UserHostName
             reConn.ipAddr = publicCls.GetIp(Request.UserHostAddress, reConn.hostname)
-            reConn.loginAddtional = ""
+            reConn.loginAddtional = loginAddtional
             reConn.loginName = sUid
             reConn.loginType = CESEnum_LoginType.rmbStringLogin
             reConn.mustUpgrade = False
