@@ -110,7 +110,7 @@ Partial Public Class SelGrid
             DeptIds = ids.Split(",")
             For i = 0 To UBound(DeptIds)
                 objUsers = SimpleQry.GetUsers(thisConn.m_stateForEsCore3, "", DeptIds(i), -1, "", False, "", True, 0)
-                If objUsers.Count() = 0 Then Exit Sub
+                If objUsers.Count() = 0 Then Continue For
                 For j = 0 To objUsers.Count - 1
                     objUser = objUsers.Item(j)
                     If Not (ViewState("sExceptCom") = "1" And (objUser.Id = thisConn.m_stateForEsCore3.loginInfo.userId)) Then
