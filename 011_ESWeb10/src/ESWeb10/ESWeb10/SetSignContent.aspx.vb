@@ -104,8 +104,8 @@ Public Class SetSignContent
     ''' </summary>
     Private Function SaveSignImage(imgStr As String, ByRef name As String, ByRef path As String, ByRef url As String) As Boolean
         Dim arrImg As Byte() = Convert.FromBase64String(imgStr)
-        Dim ms As New System.IO.MemoryStream(arrImg)
-        Dim ig As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+        Using ms As New System.IO.MemoryStream(arrImg)
+        Using ig As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
         Dim fName = GetRndName() & ".png"
         Dim newPath As String = Me.thisConn.m_stateForEsCore3.loginInfo.workDir & "\\" & fName
         Dim newUrl As String = "../chart/" & fName
@@ -113,6 +113,8 @@ Public Class SetSignContent
         name = fName
         path = newPath
         url = newUrl
+        End Using
+        End Using
         Return True
     End Function
     ''' <summary>
