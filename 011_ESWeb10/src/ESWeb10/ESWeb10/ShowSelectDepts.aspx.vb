@@ -3,6 +3,7 @@ Imports ESCore3
 Imports System.Web.UI.WebControls
 Imports System.Web.UI
 Imports System.Data
+Imports System.Text.RegularExpressions
 
 Namespace ESWeb10.ESWeb10
 Public Class ShowSelectDepts
@@ -116,9 +117,9 @@ Public Class ShowSelectDepts
                             ' The click handler is on the cell, so clicking anywhere in it runs
                             ' GetDeptNames.
                             .Cells(CType(enumGrdCol.col_check, Integer)).Attributes.Add("onclick", "javascript:GetDeptNames()")
-                            ' A row starts checked when its id text occurs within the Ids list
+                            ' A row starts checked when its id text occurs as a whole entry in the Ids list
                             ' from the query string. With empty Ids no row is checked.
-                            If InStr(sDeptIds, .Cells(CType(enumGrdCol.col_id, Integer)).Text) > 0 Then
+                            If Regex.IsMatch(sDeptIds, "(^|[^0-9A-Za-z])" & Regex.Escape(.Cells(CType(enumGrdCol.col_id, Integer)).Text) & "($|[^0-9A-Za-z])") Then
                                 CType(.Cells(CType(enumGrdCol.col_check, Integer)).Controls(0), CheckBox).Checked = True
                             End If
                         End With
