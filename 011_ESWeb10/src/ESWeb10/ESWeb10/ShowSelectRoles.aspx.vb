@@ -64,10 +64,12 @@ Partial Public Class ShowSelectRoles
         Dim sReturn As String = ""
 
         For i = 0 To UBound(aryIds)
-            role = New ESRole
+            role = Nothing
             role = rleRp.GetOne(aryIds(i), False)
 
-            If role.BuiltIn Then
+            Dim bBuiltIn As Boolean = False
+            bBuiltIn = role.BuiltIn
+            If bBuiltIn Then
                 sReturn = IIf(sReturn = "", aryIds(i), sReturn & "," & aryIds(i))
             End If
             role = Nothing
