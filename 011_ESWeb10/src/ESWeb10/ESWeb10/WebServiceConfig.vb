@@ -59,7 +59,7 @@ Public Class WebServiceConfig
         If node Is Nothing Then Throw New Exception(m_oRm.GetString("S02102"))
 
         Dim childnode As XmlElement
-        For Each childnode In node.ChildNodes
+        For Each childnode In node.SelectNodes("*")
             m_oUsers.Add(PubWeb.GetXmlAttrStr(childnode, "name", "").ToLower, PubWeb.GetXmlAttrStr(childnode, "password", ""))
         Next
 
