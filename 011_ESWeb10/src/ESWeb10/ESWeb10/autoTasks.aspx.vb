@@ -308,11 +308,12 @@ Partial Class frmAutoTasks
 
             Next
 
-            ' If any delete fails, the method returns here. The selection is kept, the grid is not
-            ' rebuilt and the scheduler is not notified, even for ids that were deleted in this
+            ' If any delete fails, the method returns here. The selection is kept, but the grid is
+            ' rebuilt and the scheduler is notified for ids that were deleted in this
             ' loop.
             If Not String.IsNullOrEmpty(s) Then
-
+                BuildGrd(ViewState("CurrentPageIndex"), ViewState("sDgridSortExp"))
+                If needRr Then IMC.SendMsgOfSchChange(thisConn)
                 errWindow.errDebug(Me, .ErrNumber, s, True)
                 Exit Sub
             End If
