@@ -436,7 +436,7 @@ Partial Public Class CasePrint
 
 				Dim colWidth As Double = CDbl(tempWidth.ToString("0.00"))
 
-				If shSize.Columns(colIndex).colHeight = CDbl(standardColWidthstr) Then
+				If colWidth = CDbl(standardColWidthstr) Then
 					Continue For
 				End If
 				If Not colsWidth.ContainsKey(colWidth) Then
