@@ -32,8 +32,9 @@ Class createExcelFile
             Dim sTpSpec As String = Server.UrlDecode(Request("tpSpec").Trim())
             Dim sTmpFileName As String = Request("tmpFileName").Trim
             Dim sTmpFilePath As String = spcPath + sTmpFileName
+            If Not IsInFolder(spcPath, sTmpFilePath) Then Throw New ArgumentException("tmpFileName")
             Dim sFileName As String = Request("name").Trim
-            sFileName = sFileName.Replace("/", "-")
+            sFileName = sFileName.Replace("/", "-").Replace("\", "-")
             Dim iNum As Integer = CInt(Request("num").Trim)
             Dim iFileType As CESEnum_ExportFileType = CInt(CInt(Request("fileType").Trim))
             Dim pTemp As String = spcPath
@@ -60,7 +61,7 @@ Class createExcelFile
                 Dim linkFName As String = ""
                 For j = 0 To tempArr.Length - 1
                     sExcelFilePath = tempArr(j)
-                    If System.IO.File.Exists(sExcelFilePath) Then
+                    If IsInFolder(pTemp, sExcelFilePath) AndAlso System.IO.File.Exists(sExcelFilePath) Then
                         linkFName = Pubfunc.GetPureFileName(sExcelFilePath, "")
                         If System.IO.File.Exists(expPath & linkFName) Then
                             System.IO.File.Delete(expPath & linkFName)
