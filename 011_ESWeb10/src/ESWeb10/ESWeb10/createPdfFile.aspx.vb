@@ -77,7 +77,7 @@ Class createPdfFile
         End If
 
 retResp:
-        ajaxResult.Add("isOk", True)
+        ajaxResult.Add("isOk", Not ajaxResult.ContainsKey("errNum"))
         ajaxResult.Add("excelPath", sFileName)
         ajaxResult.Add("pdfPath", pdfsave)
         sResponse = JsonTools.toJson(ajaxResult, False)
