@@ -43,15 +43,17 @@ Public Class createWordView
 
             ' Example: a template named Report gives "Report-" followed by today's date as
             ' yyyy-MM-dd.
+            If Not m_oTmpWord Is Nothing Then
             txtFileName.Value = m_oTmpWord.RtName & "-" & Now.ToString("yyyy-MM-dd")
 
-            ' Each opening of this page is logged against the template's id and name.
+            ' Each opening of this page with a found template is logged against its id and name.
             Dim oLog As ESLogItem = New ESLogItem(mRm.GetString("S58565"), mRm.GetString("S00649") & ":" & m_oTmpWord.RtName & "," & mRm.GetString("S58565"), CESEnum_AppNo.Web, CESEnum_LogType.Operation, "")
             oLog.RtId = m_oTmpWord.RtId
             oLog.RtName = m_oTmpWord.RtName
             Dim oLogRepo As New ESLogRepo()
             oLogRepo.Connect(thisConn.m_stateForEsCore3, "", "")
             oLogRepo.Add(oLog, Nothing)
+            End If
         End If
     End Sub
 
@@ -96,6 +98,7 @@ Public Class createWordView
 
         oFillStdRepo.Connect(thisConn.m_stateForEsCore3, "", "")
 
+        If Not m_oTmpWord Is Nothing Then
         ' Collects the non-zero StdIds into the comma list oFilter.Id, so one GetAll call loads
         ' every standard needed.
         For Each oParam As ESWordParam In m_oTmpWord.Params
@@ -158,6 +161,7 @@ Public Class createWordView
             End With
             oDt.Rows.Add(oDr)
         Next
+        End If
 
         '再处理数据库
         For Each tb As ESDBTableWord In m_oTabs
