@@ -179,8 +179,10 @@ Partial Public Class Appfunc_dataQuery
     End Sub
 
     Protected Sub Page_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Disposed
-        Me.dbGrid0.DataSource.clear()
-        Me.dbGrid0.DataSource.dispose()
+        If Me.dbGrid0.DataSource IsNot Nothing Then
+            Me.dbGrid0.DataSource.clear()
+            Me.dbGrid0.DataSource.dispose()
+        End If
         Me.dbGrid0.Dispose()
     End Sub
 #End Region
@@ -385,7 +387,7 @@ Partial Public Class Appfunc_dataQuery
 
         '显示子表
         If panelMain.Controls.Count > 0 Then panelMain.Controls.Clear()
-        If m_oTabsNew.Count <= 1 Then Exit Sub
+        If m_oTabsNew.Count <= 1 Then GoTo CleanUp
         For lCount = 1 To m_oTabsNew.Count - 1
             tab = m_oTabsNew.Item(lCount)
             ' Detail rows are keyed by the rcId of the selected main row.
@@ -984,7 +986,16 @@ NoData:
         Else
             Rs = oGetData.GetData(Tab, lGetAll, sLlkCols, rcId, "", lPageSize, lPageIndex, sOrdByFld, iOrdBy, "", "", "")
         End If
-        If lPageIndex > Math.Max(1, Math.Ceiling(lGetAll / lPageSize)) Then lPageIndex = Math.Max(1, Math.Ceiling(lGetAll / lPageSize)) : Me.ViewState("PageIndex_" & Tab.Id) = lPageIndex + 1
+        If lPageIndex > Math.Max(1, Math.Ceiling(lGetAll / lPageSize)) Then
+            lPageIndex = Math.Max(1, Math.Ceiling(lGetAll / lPageSize)) : Me.ViewState("PageIndex_" & Tab.Id) = lPageIndex
+            Using Rs
+            End Using
+            If Me.ViewState("PageFilterChecked_" & Tab.Id) IsNot Nothing AndAlso Me.ViewState("PageFilterChecked_" & Tab.Id) = "1" Then
+                Rs = oGetData.GetData(Tab, lGetAll, sLlkCols, rcId, "", lPageSize, lPageIndex, sOrdByFld, iOrdBy, "", EsPubFunc.GetFilter(txtSearch.Text), "")
+            Else
+                Rs = oGetData.GetData(Tab, lGetAll, sLlkCols, rcId, "", lPageSize, lPageIndex, sOrdByFld, iOrdBy, "", "", "")
+            End If
+        End If
 
         If Rs Is Nothing Then
             errWindow.errDebug(Me, oGetData.ErrNumber, oGetData.ErrDescription, True)
@@ -1043,6 +1054,9 @@ NoData:
                     datarow(n) = CStr(Rs.fields(n))
                 Else
                     Dim objVal As Object = Rs.fields(n).ToString()
+                    If Rs.fieldType(n) = CLDBCommon.ESDataTypes.ES_CHARS Then
+                        objVal = CStr(objVal).Replace("<", "&lt;").Replace(">", "&gt;")
+                    End If
                     If sLinkCols <> "" AndAlso pubfunc.f_itemExists(CStr(n + 1), sLinkCols, ",") Then
                         If Not IsDBNull(objVal) AndAlso Not String.IsNullOrEmpty(CStr(objVal)) AndAlso m_arrLinkNos(i, j) IsNot Nothing Then
                             objVal = m_arrLinkNos(i, j).Split("|"c)(1)
@@ -1134,6 +1148,8 @@ NoData:
             ESVbPub.setGridHiddenCols(dg, sLlkCols, 0, False)
         End If
         'set hiddenCol of subgrid End
+        Using Rs
+        End Using
 
     End Sub
 
@@ -1593,12 +1609,14 @@ NoData:
             End If
 
             'cellFormat
-            For iLast = miFixCol To .Cells.Count() - 1
-                ' The first data column (cell miFixCol) and the rcId column are left as bound.
-                If .Cells(iLast).Visible = True And iLast > miFixCol And iLast <> thisColIndex.rcId + miFixCol Then
+            Dim bMainGrid As Boolean = (TryCast(sender, DataGrid).ID.ToLower = "dbgrid0")
+            Dim iFixCol As Integer = If(bMainGrid, miFixCol, 0)
+            For iLast = iFixCol To .Cells.Count() - 1
+                ' The first data column and, in the main grid, the rcId column are left as bound.
+                If .Cells(iLast).Visible = True And iLast > iFixCol And (Not bMainGrid OrElse iLast <> thisColIndex.rcId + miFixCol) Then
                     m = .Cells(iLast).Text.Trim
                     If m <> "" Then
-                        If IsDate(m) And e.Item.DataItem(CInt(iLast - miFixCol)).GetType.ToString.ToLower = "system.datetime" Then
+                        If IsDate(m) And e.Item.DataItem(CInt(iLast - iFixCol)).GetType.ToString.ToLower = "system.datetime" Then
                             'hour, Minute, Second All show time
                             If Hour(CDate(m)) = 0 And Minute(CDate(m)) = 0 And Second(CDate(m)) = 0 Then
                                 .Cells(iLast).Text = CDate(m).ToShortDateString

@@ -938,6 +938,9 @@ returnPoint:
                 If column Is Nothing Then
                     column = Convert.DBNull
                 End If
+                If oRS.fieldType(i) = ESDataTypes.ESString AndAlso column IsNot DBNull.Value AndAlso Not String.IsNullOrEmpty(column) Then
+                    column = column.Replace("<", "&lt;").Replace(">", "&gt;")
+                End If
                 If LinkColPos <> "" AndAlso pubfunc.f_itemExists(CStr(i + 1), LinkColPos, ",") Then
                     If Not IsDBNull(column) AndAlso Not String.IsNullOrEmpty(column) AndAlso m_arrLinkNos(rowNum, iCol) IsNot Nothing Then
                         column = m_arrLinkNos(rowNum, iCol).Split("|")(1)
@@ -1431,14 +1434,16 @@ returnPoint:
             End If
         Else
             iMaxLen = e.Item.Cells.Count
-            ' Starts after the fixed action columns, since data field n sits in cell n + miFixCol.
-            For i = miFixCol To iMaxLen - 1
+            ' Starts after the main grid's fixed action columns, since data field n sits in cell
+            ' n + iFixCol; detail grids have none.
+            Dim iFixCol As Integer = If(sender Is dbGrid1, miFixCol, 0)
+            For i = iFixCol To iMaxLen - 1
                 '如果字符串长度大于最大长度，则只显示最大长度
                 If e.Item.Cells(CInt(i)).Visible = True Then
                     Dim s As String = e.Item.Cells(CInt(i)).Text.Trim
                     If s <> "" Then
                         '判断是否是日期,如果是，只显示日期
-                        If IsDate(s) And e.Item.DataItem(CInt(i - miFixCol)).GetType.ToString.ToLower = "system.datetime" Then
+                        If IsDate(s) And e.Item.DataItem(CInt(i - iFixCol)).GetType.ToString.ToLower = "system.datetime" Then
                             ' A date at exactly midnight is shown without its time.
                             If Hour(s) = 0 And Minute(s) = 0 And Second(s) = 0 Then
                                 e.Item.Cells(CInt(i)).Text = CDate(s).ToShortDateString()
