@@ -21,7 +21,7 @@ Partial Public Class delFile
             Response.End()
             Response.Close()
         End If
-        If Request("sfN").Trim = "" Then
+        If Request("sfN") Is Nothing OrElse Request("sfN").Trim = "" Then
             Exit Sub
         Else
             Dim sFname As String = Request("sfN").Trim
