@@ -74,7 +74,7 @@ Partial Public Class DownLoadExportExcel
         End If
 
         Response.AddHeader("Content-Type", "application/octet-stream;")
-        Response.AddHeader("Content-Disposition", "attachment;filename=" + Server.UrlEncode(zipFileName))
+        Response.AddHeader("Content-Disposition", "attachment;filename=" + Server.UrlEncode(zipFileName).Replace("+", "%20"))
         Response.ContentEncoding = System.Text.Encoding.Default
         Response.WriteFile(strZipPath)
         Response.Flush()

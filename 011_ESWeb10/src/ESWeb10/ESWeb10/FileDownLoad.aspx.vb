@@ -47,7 +47,7 @@ Public Class FileDownLoad
         Response.AddHeader("Content-Type", "application/octet-stream;")
         REM 不包括路径名的文件名
         REM bug 0008256: [F0010074](系统管理)非系统管理员用户可以通过构造url下载任意文件
-        Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(strFiles.Substring(strFiles.LastIndexOf("/") + 1)))
+        Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(strFiles.Substring(strFiles.LastIndexOf("/") + 1)).Replace("+", "%20"))
         REM 设置编码格式
         Response.ContentEncoding = System.Text.Encoding.Default
 

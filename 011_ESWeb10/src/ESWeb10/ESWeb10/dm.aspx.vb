@@ -96,7 +96,7 @@ Public Class dm
         Response.Clear()
         ' The name is URL-encoded as UTF-8 so that non-ASCII file names survive in the header.
         Response.AddHeader("Content-Disposition", "attachement;filename=" & _
-            Web.HttpUtility.UrlEncode(Path.GetFileName(downLoadFilePath), System.Text.Encoding.UTF8))
+            Web.HttpUtility.UrlEncode(Path.GetFileName(downLoadFilePath), System.Text.Encoding.UTF8).Replace("+", "%20"))
         Response.ContentType = "application/octet-stream"
         Response.WriteFile(downLoadFilePath)
         Response.End()
@@ -394,7 +394,7 @@ Public Class dm
             auth = folderAuths(doc.folderId)
             docAuthInfo = GetDocAuth(doc, auth.w, auth.m)
             If Not docAuthInfo.CanCheckIn Then JsonError(-1, mRm.GetString("S04030"))
-            doc.CheckIn(doc.localPath, kc, mark, "", "")
+            If Not doc.CheckIn(doc.localPath, kc, mark, "", "") Then JsonError(doc.ErrNumber, doc.ErrDescription)
         Next
 
         Dim obj = New With {.result = True}
@@ -884,6 +884,10 @@ Public Class dm
 
         End If
       
+        If totalcount > 0 AndAlso pageIndex >= Math.Ceiling(totalcount / pageSize) Then
+            LoadData(Math.Ceiling(totalcount / pageSize) - 1)
+            Exit Sub
+        End If
         Dim docs = New List(Of Object)
         If pager.List.Count > 0 Then
             Dim auth As DmFolderUseAuth

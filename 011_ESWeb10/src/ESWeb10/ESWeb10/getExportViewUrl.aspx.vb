@@ -133,7 +133,7 @@ Public Class getExportViewUrl
 
 
         Response.AddHeader("Content-Type", "application:octet-stream;")
-        Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(fileName))
+        Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(fileName).Replace("+", "%20"))
         Response.ContentEncoding = Encoding.Default
 
         Response.WriteFile(fileDirectory & fileName)

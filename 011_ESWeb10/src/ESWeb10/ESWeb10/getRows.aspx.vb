@@ -455,7 +455,7 @@ Namespace ESWeb10.ESWeb10
 
             Response.AddHeader("Content-Type", "application:octet-stream;")
             ' The file name is URL-encoded for the header.
-            Response.AddHeader("Content-Disposition", "attachment;filename=" + Server.UrlEncode(Pubfunc.GetPureFileName(sWordTmpFile, "")))
+            Response.AddHeader("Content-Disposition", "attachment;filename=" + Server.UrlEncode(Pubfunc.GetPureFileName(sWordTmpFile, "")).Replace("+", "%20"))
             Response.ContentEncoding = System.Text.Encoding.Default
             ' Flush sends the file to the client before the file and the session folder are
             ' deleted below; deleting first would leave nothing to send.

@@ -200,7 +200,7 @@ Namespace ESWeb10.ESWeb10
 
                 Response.AddHeader("Content-Type", "application/octet-stream;")
                 ' The name is URL-encoded so that non-ASCII characters survive in the header.
-                Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(exportName))
+                Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(exportName).Replace("+", "%20"))
 
                 Response.ContentEncoding = System.Text.Encoding.Default
                 Response.WriteFile(sChartPath & exportName)
