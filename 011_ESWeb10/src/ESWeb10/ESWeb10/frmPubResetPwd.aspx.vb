@@ -50,8 +50,8 @@ Partial Public Class frmPubResetPwd
         Try
             intPort = CInt(ViewState("port"))
             conn = DBHelper.GetConnBeforeLogin(ViewState("server").ToString, intPort, ViewState("app"), "")
-            oUserRepo.Connect(conn, "", "")
             bConnected = True
+            oUserRepo.Connect(conn, "", "")
 
             '判断验证码，是在登陆前生成、并更新在用户的表里
             '因为未登陆，所以不需要写日志、不需要权限控制
@@ -99,8 +99,8 @@ Partial Public Class frmPubResetPwd
             bConnected = False
             Try
                 conn = DBHelper.GetConnBeforeLogin(ViewState("server").ToString, intPort, ViewState("app").ToString, "")
-                oUserRepo.Connect(conn, "", "")
                 bConnected = True
+                oUserRepo.Connect(conn, "", "")
                 oUserRepo.SendVerCode(userMobilePhone, verCode, 5)
                 btnSendVerCode.Enabled = False
                 SecondLeft.Value = 60
@@ -145,8 +145,8 @@ Partial Public Class frmPubResetPwd
         Try
             intPort = CInt(ViewState("port"))
             conn = DBHelper.GetConnBeforeLogin(ViewState("server").ToString, intPort, ViewState("app").ToString, "")
-            oUserRepo.Connect(conn, "", "")
             bConnected = True
+            oUserRepo.Connect(conn, "", "")
 
             If oUserRepo.VerifyCode(ViewState("userLogin").ToString,
                                     txtVerCode.Text.Trim,
