@@ -209,14 +209,14 @@ Partial Public Class frmSelectTmp
         For i = 0 To UBound(atemp)
             NodeText = CStr(atemp(i))
             If i = 0 Then
-                PrevNode = CType(m_oMenuRoot.SelectSingleNode("Templete[@" & "text='" & NodeText & "']"), XmlElement)
+                PrevNode = FindChildNode(m_oMenuRoot, NodeText)
                 If PrevNode Is Nothing Then
                     PrevNode = NewNode(m_oMenuRoot, NodeText)
                 End If
                 FatherNode = PrevNode
             Else
 
-                PrevNode = CType(FatherNode.SelectSingleNode("Templete[@" & "text='" & NodeText & "']"), XmlElement)
+                PrevNode = FindChildNode(FatherNode, NodeText)
                 If PrevNode Is Nothing Then
                     PrevNode = NewNode(FatherNode, NodeText)
                 End If
@@ -224,6 +224,16 @@ Partial Public Class frmSelectTmp
             End If
         Next
     End Sub
+
+    Private Function FindChildNode(ByVal PNode As XmlElement, ByVal text As String) As XmlElement
+        For Each oChild As XmlNode In PNode.ChildNodes
+            Dim oElem As XmlElement = TryCast(oChild, XmlElement)
+            If oElem IsNot Nothing AndAlso oElem.Name = "Templete" AndAlso oElem.GetAttribute("text") = text Then
+                Return oElem
+            End If
+        Next
+        Return Nothing
+    End Function
 
     Private Function NewNode(ByRef PNode As XmlElement, ByVal text As String) As XmlElement
         Dim rtn As XmlElement = CType(m_oXml.CreateElement("Templete"), XmlElement)
