@@ -220,7 +220,7 @@ Public Class frmSelectUserS
 
                 ' Users already in userIds are ticked; unless isShowChecked is set they are also
                 ' disabled, so earlier choices cannot be unticked.
-                If InStr(ViewState("userIds"), oUsers.Item(i).Id) > 0 Then
+                If InStr("," & ViewState("userIds") & ",", "," & oUsers.Item(i).Id & ",") > 0 Then
                     CType(row.Cells(Enum_tableCol.col_checked).Controls(0), HtmlInputCheckBox).Checked = True
                     CType(row.Cells(Enum_tableCol.col_checked).Controls(0), HtmlInputCheckBox).Disabled = Not (ViewState("isShowChecked"))
                 End If
@@ -317,10 +317,10 @@ Public Class frmSelectUserS
             oHash.Add(sFKey, onodevalue)
             blnHasParent = False
         End If
-        ' If both entries already existed, nothing is linked, so a repeated key and parent pair
-        ' adds no second child.
-        If blnHasNode And blnHasParent Then Exit Sub
+        ' If the key is already linked to this parent, nothing is linked, so a repeated key and
+        ' parent pair adds no second child.
         oNode = CType(oHash.Item(sKey), nodeValue)
+        If blnHasNode And blnHasParent And oNode.parent = sFKey Then Exit Sub
         oNode.parent = sFKey
         oNode.text = sText
 
@@ -351,7 +351,7 @@ Public Class frmSelectUserS
             ' The prefix is removed so "T12" compares as 12, and commas on both sides give a
             ' whole-item match: ",5," is not found in ",15,". Inner and outer departments with the
             ' same id are both selected.
-            If InStr("," & ViewState("rootDeptId") & ",", "," & oRootKey.Replace("T", "").Replace("O", "") & ",") > 0 Then
+            If InStr("," & ViewState("depts") & ",", "," & oRootKey.Replace("T", "").Replace("O", "") & ",") > 0 Then
                 onode.Selected = True
             End If
         End If
