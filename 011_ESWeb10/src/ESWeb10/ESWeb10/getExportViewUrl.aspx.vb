@@ -81,21 +81,24 @@ Public Class getExportViewUrl
 
                 publicCls.CreateExcelByRs(oCurrentRs, sRcIds, sDefaultFileName, fileDirectory, fileType)
 
-                System.IO.File.Copy(fileDirectory & sDefaultFileName, fileDirectory & fileName)
+                System.IO.File.Copy(fileDirectory & sDefaultFileName, fileDirectory & fileName, True)
 
                 Dim FilesCollection() As String = System.IO.Directory.GetFiles(fileDirectory & "file") '取附件文件
                 If FilesCollection.Length > 0 Then
                     Dim filezipname As String = fileDirectory & fileRealName & ".zip"
                     Dim oZipFile As ICSharpCode.SharpZipLib.Zip.ZipFile
                     oZipFile = ICSharpCode.SharpZipLib.Zip.ZipFile.Create(filezipname)
-                    oZipFile.BeginUpdate()
-                    oZipFile.Add(fileDirectory & fileName, fileName) '加入report文件
-                    Dim spath As String
-                    For Each spath In FilesCollection '加入附件目录下所有
-                        oZipFile.Add(spath, Pubfunc.GetPureFileName(spath, ""))
-                    Next
-                    oZipFile.CommitUpdate()
-                    oZipFile.Close()
+                    Try
+                        oZipFile.BeginUpdate()
+                        oZipFile.Add(fileDirectory & fileName, fileName) '加入report文件
+                        Dim spath As String
+                        For Each spath In FilesCollection '加入附件目录下所有
+                            oZipFile.Add(spath, Pubfunc.GetPureFileName(spath, ""))
+                        Next
+                        oZipFile.CommitUpdate()
+                    Finally
+                        oZipFile.Close()
+                    End Try
 
                     If System.IO.File.Exists(fileDirectory & fileName) Then
                         System.IO.File.Delete(fileDirectory & fileName)
@@ -125,14 +128,14 @@ Public Class getExportViewUrl
                 '通用的创建excel
                 publicCls.CreateExcelByTab(ptabs, bExportAll, thisConn.m_stateForEsCore3.loginInfo.userId, sDefaultFileName, fileDirectory, Session("exportDataListPara"), CType(fileType, publicCls.ENUM_EXPORT_FILETYPE), ssql, thisConn.m_stateForEsCore3)
 
-                System.IO.File.Copy(fileDirectory & sDefaultFileName, fileDirectory & fileName)
+                System.IO.File.Copy(fileDirectory & sDefaultFileName, fileDirectory & fileName, True)
 
             End If
 
         End If
 
 
-        Response.AddHeader("Content-Type", "application:octet-stream;")
+        Response.AddHeader("Content-Type", "application/octet-stream;")
         Response.AddHeader("Content-Disposition", "attachment;filename=" & Server.UrlEncode(fileName).Replace("+", "%20"))
         Response.ContentEncoding = Encoding.Default
 
