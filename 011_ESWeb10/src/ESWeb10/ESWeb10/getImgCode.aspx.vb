@@ -21,7 +21,7 @@ Public Class getImgCode
             Me.subExitPage(False, 484, mRm.GetString("S00484"))
         End If
         '校验操作类型
-        If Request.QueryString.Item("sType") = SendOprType.GetVerity Then
+        If IsNumeric(Request.QueryString.Item("sType")) AndAlso Request.QueryString.Item("sType") = SendOprType.GetVerity Then
             '检验Verify发送的值
             If Request.QueryString.Item("sSendVfCode") = Nothing OrElse Request.QueryString.Item("sSendVfCode") = "" Then
                 Me.subExitPage(False, 479, mRm.GetString("S00479"))
@@ -87,7 +87,7 @@ Public Class getImgCode
                 If oImgCode.CreateImg() = True Then
                     dtNow = DateTime.Now
                     '获得文件名
-                    sImgFileName = dtNow.ToString("yyMMddThhmmssTZD")
+                    sImgFileName = dtNow.ToString("yyMMddTHHmmss") & "_" & Guid.NewGuid().ToString("N")
                     sImgCode = oImgCode.Code
                     Session("ImgCode") = oImgCode.Code
 
@@ -98,6 +98,7 @@ Public Class getImgCode
                     '保存到服务器上
                     bmp.Save(Session("ImgPath"), System.Drawing.Imaging.ImageFormat.Gif)
 
+                    bmp.Dispose()
                     bmp = Nothing
                     oImgCode = Nothing
                     '成功
@@ -137,6 +138,7 @@ Public Class getImgCode
                 oImgCode.VerityMode = vfMode
                 If oImgCode.GetVerity(Session("ImgCode"), Request.QueryString.Item("sSendVfCode").Trim()) = True Then
                     oImgCode = Nothing
+                    Session.Remove("ImgCode")
                     If Session("ImgPath") <> Nothing Then
                         Call Me.subDelImgFile(Session("ImgPath"))
                     End If
@@ -144,6 +146,7 @@ Public Class getImgCode
                     Me.subExitPage(True, 0, "")
                 Else
                     oImgCode = Nothing
+                    Session.Remove("ImgCode")
                     Me.subExitPage(False, 481, mRm.GetString("S00481"))
                 End If
             End If
