@@ -413,6 +413,7 @@ Namespace ESWeb10.ESWeb10
             Dim sBasePath As String = Server.MapPath("../chart") & "\"
             Dim sWordTmpPath As String
             Dim sWordTmpFile As String
+            Dim sZipDir As String = ""
 
             ' Each login session has its own folder of generated Word files.
             sWordTmpPath = sBasePath & "wordTmpFile\" & thisConn.m_stateForEsCore3.loginInfo.sesId
@@ -424,13 +425,15 @@ Namespace ESWeb10.ESWeb10
 
             Dim v() As String = Directory.GetFiles(sWordTmpPath)
 
-            ' A single file is sent as it is; several files are packed into word.zip in the base
-            ' folder.
+            ' A single file is sent as it is; several files are packed into word.zip in a folder of
+            ' this request's own under the base folder.
             If v.Length = 1 Then
                 sWordTmpFile = v(0)
             ElseIf v.Length > 1 Then
 
-                sWordTmpFile = sBasePath & "word.zip"
+                sZipDir = sBasePath & Guid.NewGuid().ToString("N")
+                Directory.CreateDirectory(sZipDir)
+                sWordTmpFile = sZipDir & "\word.zip"
 
                 Dim zf As ICSharpCode.SharpZipLib.Zip.ZipFile = ICSharpCode.SharpZipLib.Zip.ZipFile.Create(sWordTmpFile)
                 zf.BeginUpdate()
@@ -453,7 +456,7 @@ Namespace ESWeb10.ESWeb10
                 Return
             End If
 
-            Response.AddHeader("Content-Type", "application:octet-stream;")
+            Response.AddHeader("Content-Type", "application/octet-stream")
             ' The file name is URL-encoded for the header.
             Response.AddHeader("Content-Disposition", "attachment;filename=" + Server.UrlEncode(Pubfunc.GetPureFileName(sWordTmpFile, "")).Replace("+", "%20"))
             Response.ContentEncoding = System.Text.Encoding.Default
@@ -463,6 +466,9 @@ Namespace ESWeb10.ESWeb10
             Response.Flush()
             If File.Exists(sWordTmpFile) Then
                 File.Delete(sWordTmpFile)
+            End If
+            If sZipDir <> "" AndAlso Directory.Exists(sZipDir) Then
+                Directory.Delete(sZipDir, True)
             End If
 
             ' The whole session folder is removed, so a repeated request returns an empty
