@@ -121,7 +121,7 @@ Public Class getPrintData
                     For coIndex As Integer = 1 To sheetSize.Columns.Count - 1
                         Dim rh As Double = sheetSize.Columns(coIndex).colHeight * 0.75
                         Dim realColWidth As Double = rh.ToString("0.00")
-                        If sheetSize.Columns(coIndex).colHeight = originWidth Then
+                        If realColWidth = originWidth Then
                             Continue For
                         End If
                         If Not colNodes.ContainsKey(realColWidth) Then
