@@ -566,18 +566,18 @@ returnPoint:
             For iCol = 0 To dr.Cells.Count - 1
                 If dr.ItemIndex > -1 Then
                     With dr.Cells(iCol)
-                        If m_arrLinkN("0-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)) Is Nothing = False Then '添加link链接
+                        If m_arrLinkN(dbGrid1.ID.Substring(6) & "-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)) Is Nothing = False Then '添加link链接
                             lnk = New HyperLink
                             lnk.Text = .Text
                             lnk.Style.Add("cursor", "pointer")
-                            lnk.Attributes.Add("onclick", "javascript:GetLinkFile('" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(m_arrLinkN("0-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)))) & "')")
+                            lnk.Attributes.Add("onclick", "javascript:GetLinkFile('" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(m_arrLinkN(dbGrid1.ID.Substring(6) & "-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)))) & "')")
                             .Controls.Clear()
                             .Controls.Add(lnk)
                         End If
-                        If m_arrPicN("0-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)) Is Nothing = False Then '添加至图片
+                        If m_arrPicN(dbGrid1.ID.Substring(6) & "-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)) Is Nothing = False Then '添加至图片
                             lnk = New HyperLink
                             lnk.Text = .Text
-                            lnk.Attributes.Add("onclick", "javascript:GetPic('" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(m_arrPicN("0-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)))) & "')")
+                            lnk.Attributes.Add("onclick", "javascript:GetPic('" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(m_arrPicN(dbGrid1.ID.Substring(6) & "-" & dr.ItemIndex & "-" & CStr(iCol - miFixCol + 1)))) & "')")
                             lnk.Style.Add("cursor", "pointer")
                             .Controls.Clear()
                             .Controls.Add(lnk)
@@ -867,7 +867,13 @@ returnPoint:
         ' applies to unpaged tables. When paged, 45 rows at size 20 give 3 pages.
         If PageIndex > Math.Max(1, Math.Ceiling(nTotal / PageSize)) Then
             PageIndex = CInt(Math.Max(1, Math.Ceiling(nTotal / PageSize)))
-            Me.ViewState("PageIndex_" & Tab.Id) = PageIndex + 1
+            Me.ViewState("PageIndex_" & Tab.Id) = PageIndex
+            text = ""
+            If Me.ViewState("PageFilterChecked_" & Tab.Id) IsNot Nothing AndAlso Me.ViewState("PageFilterChecked_" & Tab.Id) = "1" Then
+                oRS = data.GetData(Tab, nTotal, text, rcId, wiId, PageSize, PageIndex, msOrdByFld, miOrdBy, "", EsPubFunc.GetFilter(txtSearch.Text), "")
+            Else
+                oRS = data.GetData(Tab, nTotal, text, rcId, wiId, PageSize, PageIndex, msOrdByFld, miOrdBy, "", "", "")
+            End If
         End If
 
         If oRS Is Nothing Then
@@ -1456,7 +1462,7 @@ returnPoint:
             Next
 
             For i = 0 To iMaxLen - 1
-                If e.Item.ItemIndex > -1 Then
+                If e.Item.ItemIndex > -1 AndAlso sender IsNot dbGrid1 Then
                     With e.Item.Cells(CInt(i))
                         If m_arrLinkN(tabId & "-" & e.Item.ItemIndex & "-" & i + 1) Is Nothing = False Then '添加link链接
                             lnk = New HyperLink
