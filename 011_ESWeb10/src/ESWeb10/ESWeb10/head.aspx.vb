@@ -205,7 +205,7 @@ Public Class Main_head
                         ElseIf oBanner.BuiltInId = 5 Then
                             htmlBuilder.Append(mRm.GetString("S58506"))
                         Else
-                            htmlBuilder.Append(oBanner.BannerName)
+                            htmlBuilder.Append(System.Web.HttpUtility.HtmlEncode(oBanner.BannerName))
                         End If
                         htmlBuilder.Append(" </a>")
                         htmlBuilder.Append("</li>")
@@ -230,7 +230,7 @@ Public Class Main_head
                         ElseIf oBanner.BuiltInId = 5 Then
                             htmlBuilder.Append(mRm.GetString("S58506"))
                         Else
-                            htmlBuilder.Append(oBanner.BannerName)
+                            htmlBuilder.Append(System.Web.HttpUtility.HtmlEncode(oBanner.BannerName))
                         End If
                         htmlBuilder.Append(" </a>")
                         htmlBuilder.Append("</li>")
@@ -320,7 +320,7 @@ Public Class Main_head
         htmlBuilder.Append(" </a>")
         htmlBuilder.Append("</li>")
 
-        If Me.Request.UserAgent.IndexOf("MSIE") > -1 Then
+        If Me.Request.UserAgent IsNot Nothing AndAlso Me.Request.UserAgent.IndexOf("MSIE") > -1 Then
             htmlBuilder.Append("     <li><a href=""../CabFiles/ESWebCab.exe""><img src=""../images/icon_own.gif""/>" + mRm.GetString("S00817") + "</a></li>")
 
         End If
