@@ -11,7 +11,7 @@ Public Class leave
         '知道从哪个页面，过来
         If Not IsPostBack Then
             Dim sUseBy As String
-            sUseBy = Request.Form("useBy")
+            sUseBy = "" & Request.Form("useBy")
             If sUseBy.ToLower = "leavemain" Then
                 Call EsWebCore.checkInAtLeave(Me, "" & Request.QueryString("k"), True, False)
             ElseIf sUseBy.ToLower = "leavesavebyxl" Then
