@@ -155,7 +155,7 @@ Partial Public Class left_begin1
             bPara = Split(aPara(i), "|")
             If bPara(1) = mRm.GetString("S00630") Then
                 bPara(1) = thisConn.UserLoginName
-            ElseIf CType(bPara(1), Double) = 1 Then
+            ElseIf IsNumeric(bPara(1)) AndAlso CType(bPara(1), Double) = 1 Then
                 bPara(1) = thisConn.UserLoginName
             End If
             Dim sPa As String
@@ -183,7 +183,7 @@ Partial Public Class left_begin1
         Dim iTotal As Integer
         Dim oTmp As XmlElement
 
-        Dim oMenuP As XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@path='" & sFullDirectory & "']")
+        Dim oMenuP As XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@path=" & XPathLiteral(sFullDirectory) & "]")
 
         If oMenuP Is Nothing Then
             If sFullDirectory.IndexOf(",") < 0 Then
@@ -200,7 +200,7 @@ Partial Public Class left_begin1
                     ReDim aTemp(iIndex)
                     Array.Copy(menuS, 0, aTemp, 0, iIndex + 1)
                     sFullDirectory = Join(aTemp, ",")
-                    oTmp = oMenuP.SelectSingleNode("menu[@path='" & sFullDirectory & "']")
+                    oTmp = oMenuP.SelectSingleNode("menu[@path=" & XPathLiteral(sFullDirectory) & "]")
                     If oTmp Is Nothing Then
                         oTmp = NewNode(oMenuP, sMenuName, "", imgType.none, sFullDirectory)
                     End If
@@ -442,7 +442,7 @@ Partial Public Class left_begin1
         Next
 
         For Each oKV As KeyValuePair(Of String, Integer) In dicTotaltodo
-            oSub = CType(oTodoRoot.SelectSingleNode("menu[@text='" & oKV.Key & "']"), XmlElement)
+            oSub = CType(oTodoRoot.SelectSingleNode("menu[@text=" & XPathLiteral(oKV.Key) & "]"), XmlElement)
             If oSub IsNot Nothing Then
                 oSub.SetAttribute("text", oSub.GetAttribute("text") & " (" & oKV.Value.ToString & ")")
                 readCount = dicTotaltodo(oKV.Key & "_readcount")
@@ -617,10 +617,9 @@ Partial Public Class left_begin1
                 End If
                 olinksTmp = Nothing
             Next
+            ShowTree_OuterLink = True
         Catch oERR As Exception
             Throw (New Exception(oERR.ToString))
-        Finally
-            ShowTree_OuterLink = True
         End Try
     End Function
 
@@ -856,6 +855,12 @@ Partial Public Class left_begin1
 
     Private Function GetUserOption() As CESType_UserOption
         Return thisConn.m_oUserOption
+    End Function
+
+    Private Function XPathLiteral(ByVal s As String) As String
+        If s.IndexOf("'") < 0 Then Return "'" & s & "'"
+        If s.IndexOf("""") < 0 Then Return """" & s & """"
+        Return "concat('" & s.Replace("'", "',""'"",'") & "')"
     End Function
 
 End Class
