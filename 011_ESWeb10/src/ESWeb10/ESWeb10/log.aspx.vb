@@ -277,8 +277,8 @@ Public Class Appfunc_log
                 .Columns(5).HeaderText = mRm.GetString("S00094") 'operator
                 .DataSource = dv
                 .PageSize = pageSize
-                .DataBind()
                 AddHandler .ItemDataBound, New DataGridItemEventHandler(AddressOf grid_itemDataBound)
+                .DataBind()
                 If .AllowSorting = True Then
                     setGridHeaderText(dbGrid1, txtSortField.Value)
                 End If
