@@ -28,6 +28,7 @@ Namespace ESWeb10.ESWeb10
             Dim u As New ESUserRepo
             u.Connect(thisConn.m_stateForEsCore3, "", "")
             myUser = u.GetOne(thisConn.m_stateForEsCore3.loginInfo.userId, Nothing, False, False, False, False, Nothing)
+            If myUser Is Nothing Then Exit Sub
             j = 0
             If myUser.NoAgent = False Then
                 j = j + 1
