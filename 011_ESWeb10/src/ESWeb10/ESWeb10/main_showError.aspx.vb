@@ -24,7 +24,7 @@ Namespace ESWeb10.ESWeb10
                 Me.Page.DataBind()
             End If
             lblNumber.Text = Server.HtmlEncode(Request.QueryString("errNumber"))
-            lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage")).ToString().Replace(vbCrLf, "<br><br>")
+            lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage") & "").ToString().Replace(vbCrLf, "<br><br>")
             lblDesc.Text = mRm.GetString("S00070")
         End Sub
 
