@@ -72,6 +72,7 @@ Partial Class netdisk
                        (m_sPath.Length = oServer("name").Length OrElse m_sPath(oServer("name").Length) = "\") Then
                         m_sPath = oServer("name") & "|" & m_sPath.Substring(oServer("name").Length)
                         If Not m_sPath.Contains("\") Then
+                            bErr = True
                             Exit For
                         End If
                         Dim sPath = m_sPath.Substring(0, m_sPath.LastIndexOf("\"))
@@ -154,7 +155,12 @@ Partial Class netdisk
         Dim oFile = Request.Files(0)
         Dim path2 = System.IO.Path.GetTempFileName()
         oFile.SaveAs(path2)
-        If Not Nfs.Upload(path2, path & "\" & System.IO.Path.GetFileName(oFile.FileName)) Then
+        Dim bUploaded = Nfs.Upload(path2, path & "\" & System.IO.Path.GetFileName(oFile.FileName))
+        Try
+            File.Delete(path2)
+        Catch
+        End Try
+        If Not bUploaded Then
             JsonError()
             Return
         End If
