@@ -83,9 +83,11 @@ Partial Class notice1
             If sNoticeId.Length > 0 And sRcId.Length = 0 Then
                 oRcdItem = oRcdSet.GetOne(sNoticeId)
                 If oRcdItem Is Nothing Then
+                    If bLogin Then DBHelper.CloseConnBeforeLogin(stateBL)
                     Return
                 End If
                 If oRcdItem.ValidDates < 0 Then
+                    If bLogin Then DBHelper.CloseConnBeforeLogin(stateBL)
                     Return
                 End If
 
@@ -108,6 +110,7 @@ Partial Class notice1
                 thisConn.m_stateForEsCore3.server = sSvr
                 thisConn.m_stateForEsCore3.db = sDB
                 Session("conn") = thisConn
+                If bLogin Then DBHelper.CloseConnBeforeLogin(stateBL)
                 Server.Transfer(String.Format("main.aspx?repref=&rcId={0}&flag=R&isReadOnly=1", sRcId))
             End If
             If bLogin Then
