@@ -91,7 +91,7 @@ Partial Class notice1
                     Return
                 End If
 
-                lblTitle.Text = oRcdItem.Title
+                lblTitle.Text = Server.HtmlEncode(oRcdItem.Title)
                 lblSend_Date.Text = oRcdItem.CreTime.Date
                 Dim sHTML As String = oRcdItem.Content
                 If sHTML.Length >= sHTMLTag.Length Then

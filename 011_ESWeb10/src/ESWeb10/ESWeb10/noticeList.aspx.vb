@@ -52,10 +52,13 @@ Partial Class Appfunc_noticeList
             bLogin = True
         End If
 
-        l = oRcdSet.GetAll(1, -1, "")
-        If bLogin Then
-            DBHelper.CloseConnBeforeLogin(stateBL)
-        End If
+        Try
+            l = oRcdSet.GetAll(1, -1, "")
+        Finally
+            If bLogin Then
+                DBHelper.CloseConnBeforeLogin(stateBL)
+            End If
+        End Try
 
         If l Is Nothing Then
             Return
@@ -69,10 +72,10 @@ Partial Class Appfunc_noticeList
         s.Append("<table>")
         For i = 0 To nCount - 1
             notice = l.Item(i)
-            sNoticeId = notice.Id
-            sRcId = notice.RcId
-            sDB = notice.DB
-            sTitle = Left(notice.Title, 50)
+            sNoticeId = Server.HtmlEncode(Server.UrlEncode(CStr(notice.Id)))
+            sRcId = Server.HtmlEncode(Server.UrlEncode(CStr(notice.RcId)))
+            sDB = Server.HtmlEncode(Server.UrlEncode(CStr(notice.DB)))
+            sTitle = Server.HtmlEncode(Left(notice.Title, 50))
             sCreTime = notice.CreTime.Date
             If (sTitle.Length = 0) Then sTitle = "&nbsp;"
             s.Append(String.Format("<tr><td  height='10' class='topiccontent'><h4>({4})&nbsp;·<a href='../Appfunc/notice1.aspx?id={0}&rcid={1}&DB={2}' target=_blank>{3}</a></h4></td>", sNoticeId, sRcId, sDB, sTitle, sCreTime))
