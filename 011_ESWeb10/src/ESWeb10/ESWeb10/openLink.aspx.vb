@@ -291,7 +291,7 @@ Public Class openLink
             End If
             wiId = ""
             Dim ids = workItemId.Split(":"c)
-            If ids.Length = 0 Then
+            If ids.Length < 2 Then
                 GoTo closeWin
             End If
 
