@@ -216,7 +216,7 @@ Partial Public Class popupList
                 If hidDvTvHeight.Value <> "" AndAlso (Not tdSearch.Visible OrElse tdSearch.Style("display") = "none") Then
                     dvGrd.Attributes.Add("style", "width: 790px;border: 1px solid gray;margin-bottom: 10px;overflow:auto;_overflow:scroll;height:" & Math.Round(hidDvTvHeight.Value * 0.5) & "px;")
                     dvGrdSelect.Attributes.Add("style", "width: 790px;border: 1px solid gray;overflow:auto;_overflow:scroll;height:" & Math.Round(hidDvTvHeight.Value * 0.3) & "px;")
-                Else
+                ElseIf hidDvTvHeight.Value <> "" Then
                     dvGrd.Attributes.Add("style", "width: 610px;border: 1px solid gray;margin-bottom: 10px;overflow:auto;_overflow:scroll;height:" & Math.Round(hidDvTvHeight.Value * 0.5) & "px;")
                     dvGrdSelect.Attributes.Add("style", "width: 610px;border: 1px solid gray;overflow:auto;_overflow:scroll;height:" & Math.Round(hidDvTvHeight.Value * 0.3) & "px;")
                 End If
@@ -512,7 +512,7 @@ Partial Public Class popupList
         For Each ele As XmlElement In eleConfF.ChildNodes '"cond"
             rtId = PubWeb.GetXmlAttrInt(ele, "rtfId", 0)
             Dim oFilterItem = New CESType_DataFilterCondItem
-            For index = 0 To a_oList.CountListFld
+            For index = 0 To a_oList.CountListFld - 1
                 Dim fld = a_oList.ListFld(index)
                 If fld.FldId = rtId Then
                     oFilterItem.FName = fld.RealName
