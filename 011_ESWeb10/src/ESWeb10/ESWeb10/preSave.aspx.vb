@@ -285,6 +285,7 @@ Namespace ESWeb10.ESWeb10
             If Not oBaseBook.SaveSign Then
                 '保存时检查电子章头内容是否发生改变
                 errWindow.errDebug(Me, -1, "电子签章内容发生改变，请重新签章", True)
+                Return False
             End If
 
             Dim sFilePath As String = Server.MapPath("../chart") + "/" + thisConn.m_stateForEsCore3.loginInfo.sesId
