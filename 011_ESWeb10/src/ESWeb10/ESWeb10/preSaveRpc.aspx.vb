@@ -80,6 +80,15 @@ Partial Public Class RequestUrl_preSaveByXl
         End With
 
         oFF = oFR.GetAll(oFil)
+        If oFR.ErrNumber <> 0 Then
+            Dim hsErr As New Hashtable
+            hsErr.Add("isOk", False) : hsErr.Add("errNum", oFR.ErrNumber) : hsErr.Add("errMsg", oFR.ErrDescription)
+            Response.AppendHeader("xh-id", getXHID(Request.Headers))
+            Response.Write(JsonTools.toJson(hsErr, False))
+            Response.Flush()
+            Response.End()
+            Response.Close()
+        End If
         If oFR.ErrNumber = 0 Then
             For i = 0 To oFF.Count - 1
                 pubfunc.f_appItemToList(oFF(i).RuleId, sRuleId, ",", True)
