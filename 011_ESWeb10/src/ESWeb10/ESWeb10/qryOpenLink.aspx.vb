@@ -66,7 +66,7 @@ Public Class qryOpenLink
                 Dim mcs As MatchCollection = Regex.Matches(sLinkPara, "\[(\w+)\].\[(\w+)\]")
                 For i = 0 To mcs.Count - 1
                     fldName = mcs(i).Groups(2).Value
-                    sLinkPara = sLinkPara.Replace(mcs(i).Value, String.Format("'{0}'", IIf(String.IsNullOrEmpty(Request.Form(fldName).Trim), "", Request.Form(fldName).Trim.Replace("'", "''"))))
+                    sLinkPara = sLinkPara.Replace(mcs(i).Value, String.Format("'{0}'", IIf(String.IsNullOrEmpty(If(Request.Form(fldName), "").Trim), "", If(Request.Form(fldName), "").Trim.Replace("'", "''"))))
                 Next
                 Dim oRA As New cRuleAgent
                 oRA.Connect(thisConn.m_stateForEsCore3, "", "")
