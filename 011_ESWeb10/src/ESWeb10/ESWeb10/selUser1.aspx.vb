@@ -128,9 +128,9 @@ Partial Public Class selUser1
             oHash.Add(sFKey, oFNode)
             fKret = False
         End If
-        ' The method returns here only if both keys already existed. In that case sKey is neither
-        ' given text nor linked under sFKey.
-        If kRet And fKret Then
+        ' The method returns here only if both keys already existed and sKey already has its
+        ' parent, i.e. this department was placed before.
+        If kRet And fKret AndAlso Not CType(oHash.Item(sKey), nodeValue).parent Is Nothing Then
             Return
         End If
         ' oNode and oFNode are copies. The changes take effect only when they are written back at

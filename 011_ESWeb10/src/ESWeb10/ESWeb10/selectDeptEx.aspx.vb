@@ -164,7 +164,7 @@ Partial Public Class sysSelectDepts
             oHash.Add(sFKey, tnode)
             isCurrentFatherKeyExist = False
         End If
-        If isCurrentKeyExist And isCurrentFatherKeyExist Then
+        If isCurrentKeyExist And isCurrentFatherKeyExist AndAlso Not CType(oHash.Item(sKey), nodeValue).parent Is Nothing Then
             Exit Sub
         End If
         nodeChild = CType(oHash.Item(sKey), nodeValue)
