@@ -40,9 +40,9 @@ Namespace ESWeb10.ESWeb10
 
                         If Not bShowSelf Then
                             Me.cboReplacer.Items.Add(New ListItem(lsName, CStr(lsUid)))
+                            bHaventAddItem = False
                         End If
                     Next
-                    bHaventAddItem = False
                 End If
 
                 If bHaventAddItem Then
