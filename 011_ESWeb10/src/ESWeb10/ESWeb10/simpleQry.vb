@@ -71,8 +71,8 @@ Partial Public Module SimpleQry
     End Function
 
     ''' <summary>
-    ''' Unlike the other loaders, neither the query lookup nor the data fetch is checked for
-    ''' Nothing. The recordset goes back exactly as GetData gives it.
+    ''' Like the other loaders, both the query lookup and the data fetch are checked for
+    ''' Nothing. Otherwise the recordset goes back exactly as GetData gives it.
     ''' </summary>
     Public Function GetQrySubTabData(conn As connInfo, qryId As Integer, dtId As Integer, dataFilter As String) As CLDBCommon.IESRecordset
         Dim qryObj As ESQryRepo
@@ -84,7 +84,13 @@ Partial Public Module SimpleQry
         qryObj = New ESQryRepo
         qryObj.Connect(conn.m_stateForEsCore3, "", "")
         q = qryObj.GetOne(qryId, True, 0, False)
+        If q Is Nothing Then
+            Throw New Exception(qryObj.ErrDescription)
+        End If
         recOut = qryObj.GetData(q, recTotal, cmdqExported, 0, 1, dataFilter, "", False, "", CESEnum_OrdType.None, "", 0, dtId, "")
+        If recOut Is Nothing Then
+            Throw New Exception(qryObj.ErrDescription)
+        End If
         '没有数据不算错误.
         Return recOut
     End Function
