@@ -59,7 +59,7 @@ Public Class styledesign
                 If Session.Item("tab") = "tabs1" Then
                     DBClumn()
                 Else
-                    If Session.Item("tabs2") Then
+                    If Session.Item("tab") = "tabs2" Then
                         DBYuanshi()
                     End If
                 End If
@@ -120,8 +120,8 @@ Public Class styledesign
                 If Me.txt_sel1.Text.ToString.Trim.ToLower <> Me.txt_sel2.Text.ToString.Trim.ToLower Then
                     ' Colour texts go through JavaScriptStringEncode because they are typed by the
                     ' user and placed inside quoted script strings.
-                    e.Item.Attributes.Add("onmouseover", "if('" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_sel1.Text.ToString.Trim.ToLower) + "'!=this.style.backgroundColor){this.style.backgroundColor='" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_sel2.Text.ToString.Trim) + "'}")
-                    e.Item.Attributes.Add("onmouseout", "if('" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_sel1.Text.ToString.Trim.ToLower) + "'!=this.style.backgroundColor){this.style.backgroundColor='" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_colbgcolor.Text.ToString.Trim) + "'}")
+                    e.Item.Attributes.Add("onmouseover", "var d=document.createElement('div');d.style.backgroundColor='" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_sel1.Text.ToString.Trim.ToLower) + "';if(d.style.backgroundColor!=this.style.backgroundColor){this.style.backgroundColor='" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_sel2.Text.ToString.Trim) + "'}")
+                    e.Item.Attributes.Add("onmouseout", "var d=document.createElement('div');d.style.backgroundColor='" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_sel1.Text.ToString.Trim.ToLower) + "';if(d.style.backgroundColor!=this.style.backgroundColor){this.style.backgroundColor='" + System.Web.HttpUtility.JavaScriptStringEncode(Me.txt_colbgcolor.Text.ToString.Trim) + "'}")
                 Else
                     ' When the two colours are equal, the selected row gets no mouse-out handler,
                     ' so it keeps that colour after the pointer leaves.
@@ -305,6 +305,8 @@ Public Class styledesign
                 .SelectedItemStyle.BackColor = System.Drawing.Color.FromName(Me.txt_sel1.Text.ToString.Trim.ToLower())
             End If
             If Me.txt_rowmax.Text = "" Then
+                .PageSize = 10
+            ElseIf Val(Me.txt_rowmax.Text.ToString.Trim) < 1 Then
                 .PageSize = 10
             Else
                 ' Val reads only the leading number, so "20 rows" gives 20.
