@@ -406,7 +406,7 @@ Public Class sysConnection
                 ' first 50 characters plus " ...".
                 Dim strHeadText As String = e.Item.Cells(i).Text.Trim
                 If Not strHeadText = "" Then
-                    If Not m_iMaxLen < 1 Then ' 不限制长度
+                    If Not m_iMaxLen < 1 AndAlso i <> Enum_SesCol.Col_id Then ' 不限制长度
                         If Len(strHeadText) > m_iMaxLen Then
                             e.Item.Cells(i).Text = Left(strHeadText, m_iMaxLen) & " ..."
                         End If
