@@ -180,7 +180,7 @@ Public Class sysDeptsSet
             oHash.Add(sFKey, keyvalue)
             bFKey = False
         End If
-        If bKey And bFKey Then
+        If bKey And bFKey AndAlso CType(oHash.Item(sKey), nodeValue).parent <> vbNullString Then
             Exit Sub
         End If
         ' nodeValue is a structure, so CType gives a copy. Both copies are written back at the
