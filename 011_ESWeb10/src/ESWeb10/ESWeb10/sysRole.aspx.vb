@@ -360,7 +360,7 @@ Partial Public Class sysRole
                 ' list. Both use the same dba, and the commit below is reached only if both
                 ' succeed.
                 If pRole.Save(oRole, dba) = False Then
-                    errWindow.errDebug(Me, pRole.ErrNumber, .ErrDescription, True)
+                    errWindow.errDebug(Me, pRole.ErrNumber, pRole.ErrDescription, True)
                     Exit Sub
                 End If
 
@@ -495,7 +495,7 @@ Partial Public Class sysRole
                 '如果有选中的子节点，就展开所有父节点
                 Dim pNode As TreeNode = ptr
                 ' Stops at the top-level node, whose Parent is Nothing.
-                While pNode.Parent IsNot Nothing AndAlso pNode.Parent.GetType().Name = "TreeNode"
+                While pNode.Parent IsNot Nothing
                     pNode.Parent.Expanded = True
                     pNode = pNode.Parent
                 End While
