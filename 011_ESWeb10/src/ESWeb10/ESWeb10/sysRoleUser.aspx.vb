@@ -147,7 +147,7 @@ addGridColumns:
         Dim index As Integer
         Dim role As New ESRole
 
-        If Me.ViewState("roleId") = 0 Or Me.ViewState("roleName") = "" Then Exit Sub
+        If Me.ViewState("roleId") = "" OrElse Me.ViewState("roleId") = 0 OrElse Me.ViewState("roleName") = "" Then Exit Sub
         Try
 
             Dim lUsers As New ESRoleUsers
