@@ -116,7 +116,7 @@ Public Class sysRolesSet
             Exit Sub
         End If
         If Not IsNumeric(txtCurPage.Text) Then txtCurPage.Text = 1
-        If CInt(txtCurPage.Text) > Me.ViewState("PageCount") Then
+        If CDbl(txtCurPage.Text) > Me.ViewState("PageCount") Then
             txtCurPage.Text = Me.ViewState("PageCount")
         ElseIf CDbl(txtCurPage.Text) < 1 Then
             txtCurPage.Text = 1
@@ -290,7 +290,7 @@ Public Class sysRolesSet
             grd.SelectedIndex = 0
         End If
         If (grd.SelectedIndex > grd.Items.Count - 1) Then
-            grd.SelectedIndex = 0
+            grd.SelectedIndex = Math.Min(0, grd.Items.Count - 1)
         End If
         setState()
     End Sub
@@ -442,7 +442,7 @@ Public Class sysRolesSet
                 If sTmpRoleName <> "" Then sTmpRoleName = sTmpRoleName.Substring(1)
 
             End If
-            sScript = "setDel('" & sDelRoleIds & "','" & sDelRoleNames & "','" & sTmpRoleName & "')"
+            sScript = "setDel('" & HttpUtility.JavaScriptStringEncode(sDelRoleIds) & "','" & HttpUtility.JavaScriptStringEncode(sDelRoleNames) & "','" & HttpUtility.JavaScriptStringEncode(sTmpRoleName) & "')"
             errWindow.innerScript(Me, sScript, "javascript", "del", True, 1)
         Else
             If (Not sSelIds = "") Then
