@@ -335,7 +335,7 @@ Public Class sysSelectUsers
 			b2 = False
 		End If
 
-		If b And b2 Then Exit Sub
+		If b And b2 AndAlso DirectCast(oHash.Item(sKey), nodeValue).parent IsNot Nothing Then Exit Sub
 
 		' nodeValue is a Structure, so these are copies, and the writes back into the hashtable
 		' further down are what keep the changes.
