@@ -596,7 +596,7 @@ Public Class sysShowGrd
             Exit Sub
         End If
         '删除按钮
-        If grd.Items(grd.SelectedIndex).Cells(Enum_UserCol.Col_userBuiltIn).Text = "是" OrElse (thisConn.m_stateForEsCore3.loginInfo.isDeptAdmin AndAlso Not thisConn.m_stateForEsCore3.loginInfo.isAdmin AndAlso grd.Items(grd.SelectedIndex).Cells(Enum_UserCol.Col_isAdmin).Text = 1) Then
+        If grd.Items(grd.SelectedIndex).Cells(Enum_UserCol.Col_userBuiltIn).Text = mRm.GetString("S00491") OrElse (thisConn.m_stateForEsCore3.loginInfo.isDeptAdmin AndAlso Not thisConn.m_stateForEsCore3.loginInfo.isAdmin AndAlso grd.Items(grd.SelectedIndex).Cells(Enum_UserCol.Col_isAdmin).Text = 1) Then
             btnDelete.Style.Add("display", "none")
         Else
             btnDelete.Style.Add("display", "")
@@ -728,7 +728,7 @@ Public Class sysShowGrd
                 errWindow.errDebug(Me, -3001, ex.Message, True)
             Finally
             End Try
-            Dim url = "sysShowGrd.aspx?t=" & Me.ViewState("t") & "&rootDeptId=" & Me.ViewState("rootDeptId") & "&rootDeptName=" & Me.ViewState("rootDeptName")
+            Dim url = "sysShowGrd.aspx?t=" & Me.ViewState("t") & "&rootDeptId=" & Me.ViewState("rootDeptId") & "&rootDeptName=" & Server.UrlEncode(CStr(Me.ViewState("rootDeptName")))
             If Me.ViewState("t") = "reguser" Then
                 url = "sysShowGrd.aspx?t=" & Me.ViewState("t") & "&s=" & Me.ViewState("s")
             End If
