@@ -264,7 +264,7 @@ Partial Public Class sysTmpAuth
 
         Dim row As New HtmlTableRow
         row.Attributes.Add("onclick", "setCurruntRow(" & iRow & ")")
-        If iRow = 1 Then row.Style.Add("backgroundColor", "#fff5d7")
+        If iRow = 1 Then row.Style.Add("background-color", "#fff5d7")
 
         With aci
             addToRow(row, IIf(.AuthBy = 0, mRm.GetString("S00770"), mRm.GetString("S00771")))                           '0 授权对象类型
@@ -464,7 +464,7 @@ Partial Public Class sysTmpAuth
             sData = HttpUtility.HtmlDecode(sData).Replace("&gt;", ">")
             sData = HttpUtility.HtmlDecode(sData).Replace("&lt;", "<")
 
-            aData = sData.Split(";"c)
+            aData = sData.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
 
             For i = 0 To UBound(aData)
                 oAci = GetAciFromTable(aData(i))
