@@ -147,7 +147,7 @@ Public Class sysTmpDesigner
     '   output   :  none
     '----------------------------------------------------------------------------
     Private Sub btnOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOk.Click
-        On Error Resume Next
+        On Error GoTo ErrHandler
         Dim qry As Boolean
         Dim upd As Boolean
         Dim map As Boolean
@@ -191,6 +191,9 @@ Public Class sysTmpDesigner
                 Response.Write("<script type='text/javascript' language='javascript'>window.parent.closeAcl();</script>")
             End If
         End If
+        Exit Sub
+ErrHandler:
+        Call errWindow.errDebug(Me, Err.Number, Err.Description, True)
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
