@@ -103,7 +103,7 @@ Public Class sysTmpSet
             bFKeyNull = False
         End If
 
-        If (bKeyNull And bFKeyNull) Then
+        If (bKeyNull And bFKeyNull) AndAlso Not CType(oHash.Item(sKey), nodeValue).parent Is Nothing Then
             Exit Sub
         End If
 
