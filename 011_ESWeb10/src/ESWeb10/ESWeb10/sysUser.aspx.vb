@@ -246,14 +246,16 @@ nextLoop:
             End If
 
             If ViewState("userId") = "" And ViewState("deptName") <> "" Then
-                txtDept.Name = ViewState("deptName")
+                txtDept.Value = ViewState("deptName")
                 hidDeptId.Value = ViewState("deptId")
             End If
 
             If ViewState("userId") = "" Then
                 txtName.Enabled = False
-                txtDept.Value = ViewState("DDeptName")
-                hidDeptId.Value = ViewState("DDeptId")
+                If ViewState("DDeptId") <> "" Then
+                    txtDept.Value = ViewState("DDeptName")
+                    hidDeptId.Value = ViewState("DDeptId")
+                End If
                 chkOffConnection.Attributes.Add("disabled", "true")
             Else
                 repo.Connect(Me.thisConn.m_stateForEsCore3, "", "")
@@ -294,7 +296,7 @@ nextLoop:
                     chkOffConnection.Checked = oUser.ExitOnNewLogin
 
                     If chkNotSynLogin.Checked Then
-                        chkOffConnection.Attributes.Add("disabled", "false")
+                        chkOffConnection.Attributes.Remove("disabled")
                     Else
                         chkOffConnection.Attributes.Add("disabled", "true")
                     End If
@@ -561,9 +563,11 @@ nextLoop:
 
                 If Not userRepo.Save(oUser, True, False, True, Nothing, Nothing, True) Then
                     errWindow.errDebug(Me, userRepo.ErrNumber, userRepo.ErrDescription, True)
+                    Exit Sub
                 End If
             Catch ex As Exception
                 errWindow.errDebug(Me, -3001, ex.Message, True)
+                Exit Sub
             Finally
                 oRoles = Nothing
             End Try
@@ -748,7 +752,7 @@ nextLoop:
             End If
 
             If repo.GetRoles(oUser) Then
-                If grd.Items.Count > 1 Then
+                If grd.Items.Count > 0 Then
                     For i = 0 To grd.Items.Count - 1
                         For j = 0 To oUser.Roles.Count - 1
                             If CType(grd.Items(i).Cells(1).Text, Double) = oUser.Roles.Item(j).RoleId Then
@@ -768,7 +772,7 @@ nextLoop:
                     Next
                 End If
             Else
-                errWindow.errDebug(Me, oUser.ErrNumber, oUser.ErrDescription, True)
+                errWindow.errDebug(Me, repo.ErrNumber, repo.ErrDescription, True)
                 Exit Sub
             End If
         Catch ex As Exception
