@@ -129,7 +129,7 @@ Public Class sysUsersSet
             oHash.Add(sFKey, o)
             s2 = False
         End If
-        If s1 And s2 Then Exit Sub
+        If s1 And s2 AndAlso CType(oHash.Item(sKey), nodeValue).parent IsNot Nothing Then Exit Sub
         nv = CType(oHash.Item(sKey), nodeValue)
         nv.parent = sFKey
         nv.text = sText
