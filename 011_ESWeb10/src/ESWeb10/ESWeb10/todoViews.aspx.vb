@@ -223,6 +223,7 @@ Namespace ESWeb10.ESWeb10
                 If iRowCount = 0 Then
                     iRowCount = rs.rowCount
                 End If
+                dbGrid1.Visible = True
                 showGrid(dbGrid1, rs, hiddenCols, iRowCount)
                 If panelMain.Controls.Count > 0 Then
                     panelMain.Controls.Clear()
@@ -233,6 +234,11 @@ Namespace ESWeb10.ESWeb10
 ' An empty or failed load ends as a single empty page, so ShowButton shows labels instead of every
 ' navigation button.
 fillNoRecord:
+            If Me.ViewState.Item("CurrentPageIndex") > 0 Then
+                Me.ViewState.Item("CurrentPageIndex") = Me.ViewState.Item("CurrentPageIndex") - 1
+                setDbGrid()
+                Exit Sub
+            End If
             dbGrid1.Visible = False
             lblRecordNum.Text = 0
             Me.ViewState.Item("PageCount") = 1
