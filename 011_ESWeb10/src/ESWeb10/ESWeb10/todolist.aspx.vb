@@ -138,8 +138,10 @@ Partial Public Class Main_todolist
     End Sub
 
     Protected Sub Page_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
-        dbGrid1.DataSource.clear()
-        dbGrid1.DataSource.dispose()
+        If dbGrid1.DataSource IsNot Nothing Then
+            dbGrid1.DataSource.clear()
+            dbGrid1.DataSource.dispose()
+        End If
         dbGrid1.Dispose()
     End Sub
 
@@ -253,6 +255,8 @@ Partial Public Class Main_todolist
                 listWorkings.Add(rsTmp.fieldsText("_wiId", Nothing))
                 rsTmp.MoveNext()
             End While
+            Using rsTmp
+            End Using
             bookDatas = Session("bookDatas")
             If bookDatas IsNot Nothing Then
                 For Each bookItem In bookDatas.Values
@@ -397,7 +401,7 @@ ExpectedLine:
             panelMain.Controls.Clear()
         End If
 
-        If m_oTabsNew.Count <= 1 Then Exit Sub
+        If m_oTabsNew.Count <= 1 Then GoTo SecondExit
 
         If miTid <> 0 And m_oTabsNew.Count > 1 Then
             dbGrid1.Columns(1).Visible = True
@@ -426,6 +430,8 @@ ExitLine:
         End If
 SecondExit:
         Using rs
+        End Using
+        Using rsWi
         End Using
     End Sub
 
@@ -792,6 +798,7 @@ SecondExit:
                 pageIndex = 1
             End If
         End If
+FetchDetail:
         If Me.ViewState("PageFilterChecked_" & Tab.Id) IsNot Nothing AndAlso Me.ViewState("PageFilterChecked_" & Tab.Id) = "1" Then
             rs = oGetData.GetData(Tab, totalNum, strHiddenCols, rcId, wiId, pageSize, pageIndex, msOrdByFld, miOrdBy, "", GetFilter(Me.txtSearch.Text), "")
         Else
@@ -800,7 +807,11 @@ SecondExit:
 
         If pageIndex > Math.Max(1, Math.Ceiling(CDbl(totalNum) / pageSize)) Then
             pageIndex = Math.Max(1, Math.Ceiling(CDbl(totalNum) / pageSize))
-            Me.ViewState("PageIndex_" & Tab.Id) = pageIndex + 1
+            Me.ViewState("PageIndex_" & Tab.Id) = pageIndex
+            Using rs
+            End Using
+            strHiddenCols = ""
+            GoTo FetchDetail
         End If
 
         If rs Is Nothing Then
@@ -869,6 +880,9 @@ SecondExit:
                 Dim fValue As Object = rs.fields(i)
                 If fValue Is Nothing Then
                     fValue = Convert.DBNull
+                End If
+                If rs.fieldType(i) = CLDBCommon.ESDataTypes.ESDT_Text AndAlso fValue IsNot DBNull.Value AndAlso Not String.IsNullOrEmpty(CType(fValue, String)) Then
+                    fValue = fValue.Replace("<", "&lt;").Replace(">", "&gt;")
                 End If
                 If linkColsN <> "" AndAlso f_itemExists($"{(i + 1)}", linkColsN, ",") Then
                     If Not IsDBNull(fValue) AndAlso Not String.IsNullOrEmpty(fValue) AndAlso m_arrLinkNos(rowNum, colNum) IsNot Nothing Then
@@ -957,6 +971,8 @@ ConLine:
         CellFormat(hcolumn, myGrid, idx1)
 
         strHiddenCols = getHiddenColsNew(rs, thisColIndex, strHiddenCols, False, 0)
+        Using rs
+        End Using
         If strHiddenCols.Length > 0 Then
             setGridHiddenCols(myGrid, strHiddenCols, 0, False)
         End If
@@ -1243,14 +1259,15 @@ ConLine:
 
         Dim viewColcount As Integer
         Dim cols4 As Long = e.Item.Cells.Count
-        For pos = miFixCol To cols4 - 1
+        Dim fixCol As Integer = If(sender Is dbGrid1, miFixCol, 0)
+        For pos = fixCol To cols4 - 1
             If e.Item.Cells(pos).Visible Then
                 text = e.Item.Cells(pos).Text.Trim
 
                 If text <> "" Then
 
                     If IsDate(text) Then
-                        If e.Item.DataItem(pos - miFixCol).GetType.ToString.ToLower = "system.datetime" Then
+                        If e.Item.DataItem(pos - fixCol).GetType.ToString.ToLower = "system.datetime" Then
                             If CDate(text).ToOADate <= 0 Then
                                 e.Item.Cells(pos).Text = ""
                             ElseIf Hour(CDate(text)) = 0 AndAlso Minute(CDate(text)) = 0 AndAlso Second(CDate(text)) = 0 Then
