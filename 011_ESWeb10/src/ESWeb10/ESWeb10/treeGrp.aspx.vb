@@ -39,12 +39,14 @@ Public Class getTreeGrp
 
         If Request.QueryString("flag") Is Nothing Then
             Response.Write("<TREENODES/>")
+            Return
         Else
             If Request.QueryString("flag") Is Nothing Then
                 Response.Write("<TREENODES/>")
             Else
                 If Request.QueryString("url") Is Nothing Then
                     Response.Write("<TREENODES/>")
+                    Return
                 End If
             End If
         End If
