@@ -34,7 +34,7 @@ Public Class getTreeProp
 
         url = ""
         ' A blank tid is treated as 0.
-        miTid = CInt(If(Request("tid").Trim() = "", 0, CInt(Request("tid").Trim())))
+        miTid = CInt(If(If(Request("tid"), "").Trim() = "", 0, CInt(Request("tid").Trim())))
         Dim menuRp As New cMenuRepo()
         menuRp.Connect(thisConn.m_stateForEsCore3)
         Dim grps As New cMenus()
