@@ -485,7 +485,7 @@ Namespace ESWeb10.ESWeb10
             While Not rs.eof
                 dr = dt.NewRow
                 For i = 0 To rs.fieldCount - 1
-                    If IsDBNull(rs.get_fields(i)) OrElse rs.get_fields(i) Is Nothing Then
+                    If IsDBNull(rs.get_fields(i)) OrElse rs.get_fields(i) Is Nothing OrElse (rs.get_fieldType(i) = ESDataTypes.ESDT_DateTime AndAlso String.IsNullOrEmpty(rs.get_fields(i).ToString)) Then
                         dr(i) = DBNull.Value
                     Else
                         If (rs.get_fieldType(i) = ESDataTypes.ESDT_Double) Then
@@ -497,7 +497,8 @@ Namespace ESWeb10.ESWeb10
 
                                 ' The key is "DtId-row-column", with the row 0-based within this
                                 ' result and the column 1-based, e.g. "15-0-3". grid_itemDataBound
-                                ' rebuilds the same key from the item index and cell index.
+                                ' rebuilds the same key from the bound row's place in this table
+                                ' and the cell index.
                                 m_arrPicN.Add(tab.DtId & "-" & iIndex & "-" & (i + 1), rs.get_fields(i).ToString)
                             End If
                             If Not String.IsNullOrEmpty(linkCols) AndAlso pubfunc.f_itemExists(CStr(i + 1), linkCols, ",") AndAlso Not rs.get_fields(i) Is Nothing AndAlso Not IsDBNull(rs.get_fields(i)) AndAlso Not String.IsNullOrEmpty(rs.get_fields(i)) Then
@@ -850,20 +851,25 @@ Namespace ESWeb10.ESWeb10
                 If e.Item.ItemIndex > -1 Then
                     '处理快捷查看
                     Dim miFixColTmp As Integer = CInt(IIf(sTab = 1, miFixCol, 0))
-                    If Not m_arrPicN(sTab & "-" & e.Item.ItemIndex & "-" & (i - miFixColTmp + 1)) Is Nothing Then
+                    Dim iRowKey As Integer = e.Item.ItemIndex
+                    If TypeOf e.Item.DataItem Is DataRowView Then
+                        Dim drvKey As DataRowView = DirectCast(e.Item.DataItem, DataRowView)
+                        iRowKey = drvKey.Row.Table.Rows.IndexOf(drvKey.Row)
+                    End If
+                    If Not m_arrPicN(sTab & "-" & iRowKey & "-" & (i - miFixColTmp + 1)) Is Nothing Then
                         Dim hlkPic As New HyperLink
                         hlkPic.Text = cellTmp.Text
                         ' Picture values open through GetPicOrLink with type 1 and file values
                         ' with type 2. The value is JavaScript-encoded for the quoted argument.
-                        hlkPic.Attributes.Add("onclick", "javascript:GetPicOrLink('" & HttpUtility.JavaScriptStringEncode(CStr(m_arrPicN(sTab & "-" & e.Item.ItemIndex & "-" & (i - miFixColTmp + 1)))) & "',1)")
+                        hlkPic.Attributes.Add("onclick", "javascript:GetPicOrLink('" & HttpUtility.JavaScriptStringEncode(CStr(m_arrPicN(sTab & "-" & iRowKey & "-" & (i - miFixColTmp + 1)))) & "',1)")
                         hlkPic.Style.Add("cursor", "pointer")
                         cellTmp.Controls.Clear()
                         cellTmp.Controls.Add(hlkPic)
                     End If
-                    If Not m_arrLinkN(sTab & "-" & e.Item.ItemIndex & "-" & (i - miFixColTmp + 1)) Is Nothing Then
+                    If Not m_arrLinkN(sTab & "-" & iRowKey & "-" & (i - miFixColTmp + 1)) Is Nothing Then
                         Dim hlkPic As New HyperLink
                         hlkPic.Text = cellTmp.Text
-                        hlkPic.Attributes.Add("onclick", "javascript:GetPicOrLink('" & HttpUtility.JavaScriptStringEncode(CStr(m_arrLinkN(sTab & "-" & e.Item.ItemIndex & "-" & (i - miFixColTmp + 1)))) & "',2)")
+                        hlkPic.Attributes.Add("onclick", "javascript:GetPicOrLink('" & HttpUtility.JavaScriptStringEncode(CStr(m_arrLinkN(sTab & "-" & iRowKey & "-" & (i - miFixColTmp + 1)))) & "',2)")
                         hlkPic.Style.Add("cursor", "pointer")
                         cellTmp.Controls.Clear()
                         cellTmp.Controls.Add(hlkPic)
@@ -927,17 +933,18 @@ Namespace ESWeb10.ESWeb10
 
             n = e.Item.Cells.Count
             Dim sVal As String
-            For i = miFixCol To n - 1
+            Dim iFixCol As Integer = CInt(IIf(sTab = "1", miFixCol, 0))
+            For i = iFixCol To n - 1
                 If e.Item.Cells(i).Visible Then
                     sVal = e.Item.Cells(i).Text.Trim()
                     If sVal <> "" Then
                         '定制日期型数据
                         hasDate = IsDate(sVal)
-                        ' DataItem(i - miFixCol) is the source column behind cell i when cell 0 is
-                        ' the "+" column. A midnight time shows as a short date. A value on
+                        ' DataItem(i - iFixCol) is the source column behind cell i; only the main
+                        ' grid has the "+" column at cell 0. A midnight time shows as a short date. A value on
                         ' 1899-12-30, the zero date of OLE Automation dates, carries only a time
                         ' and shows as a short time.
-                        If hasDate And e.Item.DataItem(CInt(i - miFixCol)).GetType().ToString.ToLower = "system.datetime" Then
+                        If hasDate And e.Item.DataItem(CInt(i - iFixCol)).GetType().ToString.ToLower = "system.datetime" Then
                             If Hour(sVal) = 0 And Minute(sVal) = 0 And Second(sVal) = 0 Then
                                 e.Item.Cells(i).Text = CDate(sVal).ToShortDateString
                             ElseIf Year(sVal) = 1899 AndAlso Month(sVal) = 12 AndAlso Day(sVal) = 30 Then ' 不管获取方式以及数据库是用日期还是用时间
@@ -960,6 +967,11 @@ Namespace ESWeb10.ESWeb10
                     End If
                     Dim blnIsBind As Boolean = False
                     Dim isNum As Boolean = True
+                    If i >= iFixCol Then
+                        oCellVal = e.Item.DataItem(CInt(i - iFixCol))
+                    Else
+                        oCellVal = e.Item.Cells(i).Text
+                    End If
 
                     If Not TypeOf oCellVal Is String Then
                         Dim sVal2 As Object
