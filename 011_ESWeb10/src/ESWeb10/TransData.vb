@@ -39,7 +39,7 @@ Public Class TransData
                     fldMaxScale = 0
                     While Not rs.eof
                         fldVal2 = rs.fields(i)
-                        If fldVal2.ToString.indexof(".") > 0 Then
+                        If fldVal2 IsNot Nothing AndAlso fldVal2.ToString.indexof(".") > 0 Then
                             fldMaxScale = Math.Max(fldMaxScale, fldVal2.ToString.Split(".")(1).Length)
                         End If
                         rs.MoveNext()
