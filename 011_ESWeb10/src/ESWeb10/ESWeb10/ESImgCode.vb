@@ -89,12 +89,13 @@ Public Class ESImgCode
         msCode = GetRandomCode()
 
         '--检查宽度
-        If miWidth <= 0 Then miWidth = Math.Ceiling(miCharNum * miConstWidthDegree)
+        Dim iWidth As Integer = miWidth
+        If iWidth <= 0 Then iWidth = Math.Ceiling(miCharNum * miConstWidthDegree)
         '--检查高度
         If miHeight <= 0 Then miHeight = miConstHeight
-        ' A default width is written back into the shared field. For example, 4 characters give 4
-        ' * 12 = 48 px, and that width stays for later calls even if CharNum changes.
-        bmp = New Drawing.Bitmap(miWidth, miHeight)
+        ' A default width is computed on each call from CharNum. For example, 4 characters give 4
+        ' * 12 = 48 px.
+        bmp = New Drawing.Bitmap(iWidth, miHeight)
         gp = Drawing.Graphics.FromImage(bmp)
 
         ' Code was already replaced before this point. On failure Code is new while Img still
@@ -112,9 +113,13 @@ Public Class ESImgCode
 
             '--生成图片码
             gp.DrawString(msCode, oFont, RndBrush, 2, 2)
+            oFont.Dispose()
+            RndBrush.Dispose()
 
             '--画一个边框
-            gp.DrawRectangle(New Drawing.Pen(Drawing.Color.SaddleBrown), 0, 0, bmp.Width - 1, bmp.Height - 1)
+            Using oPen As New Drawing.Pen(Drawing.Color.SaddleBrown)
+                gp.DrawRectangle(oPen, 0, 0, bmp.Width - 1, bmp.Height - 1)
+            End Using
 
             '--将图片码实例化，到网页显示
             Dim stream As New System.IO.MemoryStream
@@ -123,7 +128,7 @@ Public Class ESImgCode
             ' This only drops the reference and does not close the stream. Image.FromStream needs
             ' the stream open for as long as Img is used.
             stream = Nothing
-            gp.DrawImage(image, 2, 2, miWidth, miHeight)
+            gp.DrawImage(image, 2, 2, iWidth, miHeight)
             mImg = image
         Catch err As Exception
             miErrNumber = -2
