@@ -198,13 +198,13 @@ Public Class NfsWrapper
         For Each dict In list
             dict("path") = dict("path").Replace(path, name + "|")
             If Not String.IsNullOrEmpty(dict("ctime")) Then
-                dict("ctime") = DateTime.FromOADate(dict("ctime")).ToString()
+                dict("ctime") = DateTime.FromOADate(Double.Parse(dict("ctime"), System.Globalization.CultureInfo.InvariantCulture)).ToString()
             End If
             If Not String.IsNullOrEmpty(dict("mtime")) Then
-                dict("mtime") = DateTime.FromOADate(dict("mtime")).ToString()
+                dict("mtime") = DateTime.FromOADate(Double.Parse(dict("mtime"), System.Globalization.CultureInfo.InvariantCulture)).ToString()
             End If
             If Not String.IsNullOrEmpty(dict("atime")) Then
-                dict("atime") = DateTime.FromOADate(dict("atime")).ToString()
+                dict("atime") = DateTime.FromOADate(Double.Parse(dict("atime"), System.Globalization.CultureInfo.InvariantCulture)).ToString()
             End If
         Next
     End Sub
@@ -270,7 +270,7 @@ Public Class NfsWrapper
         If server Is Nothing Then
             Return False
         End If
-        If HasParentSegment(newName) Then
+        If HasParentSegment(newName) OrElse String.IsNullOrEmpty(tmppath) Then
             Return False
         End If
         If isFolder Then

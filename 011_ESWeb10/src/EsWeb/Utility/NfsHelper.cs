@@ -176,17 +176,17 @@ public class NfsHelper
             m["path"] = m["path"].Replace(path, name + "|");
             if (!string.IsNullOrWhiteSpace(m["ctime"]))
             {
-                // Times arrive as OLE Automation date numbers and are formatted with the current
-                // culture.
-                m["ctime"] = DateTime.FromOADate(m["ctime"].ToDouble()).ToString();
+                // Times arrive as OLE Automation date numbers (invariant culture) and are formatted
+                // with the current culture.
+                m["ctime"] = DateTime.FromOADate(double.Parse(m["ctime"], System.Globalization.CultureInfo.InvariantCulture)).ToString();
             }
             if (!string.IsNullOrWhiteSpace(m["mtime"]))
             {
-                m["mtime"] = DateTime.FromOADate(m["mtime"].ToDouble()).ToString();
+                m["mtime"] = DateTime.FromOADate(double.Parse(m["mtime"], System.Globalization.CultureInfo.InvariantCulture)).ToString();
             }
             if (!string.IsNullOrWhiteSpace(m["atime"]))
             {
-                m["atime"] = DateTime.FromOADate(m["atime"].ToDouble()).ToString();
+                m["atime"] = DateTime.FromOADate(double.Parse(m["atime"], System.Globalization.CultureInfo.InvariantCulture)).ToString();
             }
         }
     }
@@ -279,7 +279,7 @@ public class NfsHelper
         var server = GetServer(ref tpath);
         if (server == null)
             return false;
-        if (HasParentSegment(newName))
+        if (HasParentSegment(newName) || string.IsNullOrEmpty(tpath))
             return false;
         // A root containing "/" is treated as slash-separated; anything else uses backslashes.
         var seperator = server["path"].IndexOf("/") == -1 ? "\\" : "/";
