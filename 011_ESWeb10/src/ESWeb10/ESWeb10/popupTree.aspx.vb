@@ -21,6 +21,7 @@ Public Class popupTree
     Private Const kIsMultiSel As String = "IsMultiSel", kIsLeafOnly As String = "IsLeafOnly" ' 用于搜索时保存查询条件
     Private m_bIncludeDescendant As Boolean
     Private m_sSplitChar As String
+    Private m_hBuilding As New Hashtable
 
 #Region " Web 窗体设计器生成的代码 "
 
@@ -174,9 +175,9 @@ Public Class popupTree
         '第一遍, 生成Nodes, 用k作Key
         Dim nodes As New Hashtable, i As Integer
         For i = 0 To nodeCount
-            k = localData(0, i)
-            v = localData(1, i)
-            fk = localData(2, i)
+            k = Convert.ToString(localData(0, i))
+            v = Convert.ToString(localData(1, i))
+            fk = Convert.ToString(localData(2, i))
             If k Is Nothing Or IsDBNull(k) Then
                 k = ""
             End If
@@ -206,7 +207,7 @@ Public Class popupTree
         Dim treeNodes As New Hashtable, oNodeV1 As NodeV
         ' Rows are added in source order; AddTreeNode builds any missing parent first.
         For i = 0 To nodeCount
-            k = localData(0, i)
+            k = Convert.ToString(localData(0, i))
             If k Is Nothing Or IsDBNull(k) Then
                 k = ""
             End If
@@ -225,7 +226,7 @@ Public Class popupTree
         End If
         Dim bSelected As Boolean, fk As String = oNodeV.fk
         Dim treeNodes As TreeNodeCollection, parentNode As TreeNode
-        If fk.Length = 0 Then
+        If fk.Length = 0 OrElse m_hBuilding.ContainsKey(fk) Then
             treeNodes = tvTreeView.Nodes
         Else
             If hTreeNodes.ContainsKey(oNodeV.fk) Then
@@ -239,7 +240,9 @@ Public Class popupTree
                     oNodeV1.fk = ""
                     hNodes.Add(oNodeV1.k, oNodeV1)
                 End If
+                m_hBuilding(oNodeV.k) = True
                 parentNode = AddTreeNode(hNodes(oNodeV.fk), hNodes, hTreeNodes)
+                m_hBuilding.Remove(oNodeV.k)
             End If
             ' Target marks leaf or nonleaf; a parent switches on its first child, and under
             ' leaf-only it only expands and loses its checkbox in multi-select.
@@ -294,7 +297,7 @@ Public Class popupTree
 
     Sub ExpandParentAll(ByVal fk As String, ByRef hNodes As Hashtable, ByRef hTreeNodes As Hashtable)
         While Not String.IsNullOrEmpty(fk)
-            If Not hTreeNodes.ContainsKey(fk) Then
+            If Not hTreeNodes.ContainsKey(fk) OrElse CType(hTreeNodes(fk), TreeNode).Expanded = True Then
                 Exit While
             End If
             hTreeNodes(fk).Expanded = True
