@@ -85,6 +85,7 @@ Public Class ESWebBook
 
     Public Function NewCase(db As String, rtId As String, userId As Integer, ByRef wiMsgToServer As String, Optional ByVal initData As String = "", Optional ByVal appId As Integer = 0, Optional ByVal validNotNull As Boolean = False) As Boolean
         Dim m_oESM As New cESM
+        Dim rcDir As String = ""
         Try
             If (Me.thisConn.m_stateForEsCore3.db <> db) Then
                 Me.thisConn.m_stateForEsCore3.db = db
@@ -104,7 +105,7 @@ Public Class ESWebBook
             End If
             Dim oBook As BaseBook = Me.m_oBook.NewBook(bInfo, userId, "", "", transPara, False, False)
             If (Me.m_oBook.errNumber <> 0) Then
-                Err.Raise(Me.m_oBook.errNumber, , Me.m_oBook.errDesc)
+                pushErr_(Me.m_oBook.errNumber, Me.m_oBook.errDesc)
                 Return (False)
             End If
             If (Not oBook.xl_2_localDb("", False, Nothing)) Then
@@ -123,7 +124,7 @@ Public Class ESWebBook
             End If
 
 
-            Dim rcDir As String = Me.thisConn.m_stateForEsCore3.loginInfo.workDir & "/" & Timer & Rnd()
+            rcDir = Me.thisConn.m_stateForEsCore3.loginInfo.workDir & "/" & Timer & Rnd()
             If Not Directory.Exists(rcDir) Then
                 Directory.CreateDirectory(rcDir)
             End If
@@ -141,7 +142,7 @@ Public Class ESWebBook
             If Not m_oESM.CaseSave(oBook.BookProp.kk, oBook.BookProp.RtId, oBook.BookProp.RcId, sMsg, "", "", rcWiId, oBook.BookProp.IsNew, oBook.BookProp.WiId, oBook.BookProp.wftId, oBook.BookProp.wftName, False, userId, newRcV, oBook.BookProp.bWiIsReadOnly, rcBody, "", False) Then
                 Me.DeleteBarcodeImg(oBook.BookProp.RtId, oBook.BookProp.RcId)
                 oBook.DeleteRcFile(rcDir)
-                Err.Raise(m_oESM.ErrNumber, , m_oESM.ErrDescription)
+                pushErr_(m_oESM.ErrNumber, m_oESM.ErrDescription)
                 Return (False)
             End If
             Me.DeleteBarcodeImg(oBook.BookProp.RtId, oBook.BookProp.RcId)
@@ -164,6 +165,14 @@ Public Class ESWebBook
             Return False
         Finally
             m_oESM = Nothing
+            If rcDir.Length > 0 Then
+                Try
+                    If Directory.Exists(rcDir) Then
+                        Directory.Delete(rcDir, True)
+                    End If
+                Catch ex As Exception
+                End Try
+            End If
         End Try
 
     End Function
