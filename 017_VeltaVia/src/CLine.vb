@@ -564,7 +564,7 @@ L1:
                         Case 7
                             m_arrP(6).SetPoint(m_arrP(7).X - iM, m_arrP(7).Y)
                             m_arrP(2).SetPoint(m_arrP(1).X, m_arrP(1).Y)
-                            If m_arrP(1).X < m_arrP(6).X And m_arrP(1).Y < m_arrP(4).Y Then
+                            If m_arrP(1).X < m_arrP(6).X And m_arrP(1).Y < m_arrP(6).Y Then
                                 m_arrP(3).SetPoint(m_arrP(1).X, m_arrP(6).Y)
                             Else
                                 m_arrP(3).SetPoint(m_arrP(6).X, m_arrP(1).Y)
@@ -843,7 +843,9 @@ L1:
                     If bii = 6 Then
                         g.DrawLine(poly, m_arrP(bii + 0).X, m_arrP(bii + 0).Y, m_arrP(bii + 1).X, m_arrP(bii + 1).Y)
                     Else
-                        g.DrawLine(New Pen(m_oColor, m_iWidth), m_arrP(bii + 0).X, m_arrP(bii + 0).Y, m_arrP(bii + 1).X, m_arrP(bii + 1).Y)
+                        Dim segPen As New Pen(m_oColor, m_iWidth)
+                        g.DrawLine(segPen, m_arrP(bii + 0).X, m_arrP(bii + 0).Y, m_arrP(bii + 1).X, m_arrP(bii + 1).Y)
+                        segPen.Dispose()
                     End If
                     If Selected Then
                         m_arrP(bii).Draw(g)
@@ -861,6 +863,10 @@ L1:
         End If
 L0:
         g = Nothing
+        If Not (poly Is Nothing) Then
+            poly.Dispose()
+        End If
+        endWHeadCap.Dispose()
         endWHeadCap = Nothing
         Exit Sub
 L1:
@@ -980,6 +986,7 @@ L1:
             End If
         End If
         g.DrawString(vDisplay, f, Brushes.Blue, New Rectangle(upLP2.X, upLP2.Y, oW, oH))
+        f.Dispose()
     End Sub
 
     ''' <summary>
@@ -995,15 +1002,15 @@ L1:
                         m_arrMoveP(2).X * zoomFactor & "e" & m_arrMoveP(2).Y * zoomFactor
 
             Dim sXml As String
-            sXml = "<ESLine Key='" & m_sKey & "'"
+            sXml = "<ESLine Key='" & System.Security.SecurityElement.Escape(m_sKey) & "'"
             sXml = sXml & " Deleted='" & False & "'"
-            sXml = sXml & " StartKey='" & m_sStartKey & "'"
-            sXml = sXml & " EndKey='" & m_sEndKey & "'"
+            sXml = sXml & " StartKey='" & System.Security.SecurityElement.Escape(m_sStartKey) & "'"
+            sXml = sXml & " EndKey='" & System.Security.SecurityElement.Escape(m_sEndKey) & "'"
             sXml = sXml & " StartPId='" & m_iStartPId & "'"
             sXml = sXml & " EndPId='" & m_iEndPId & "'"
             sXml = sXml & " MovePoint='" & strMovePoint & "'"
             sXml = sXml & " Style='" & m_iStyle & "'"
-            sXml = sXml & " Desc='" & m_sDesc & "'"
+            sXml = sXml & " Desc='" & System.Security.SecurityElement.Escape(m_sDesc) & "'"
             sXml = sXml & " Width='" & m_iWidth & "'"
             sXml = sXml & " Color='" & m_oColor.ToArgb & "' />" & vbCrLf
             Return sXml
