@@ -56,17 +56,24 @@ L1:
     End Sub
 
     Public Sub Draw(ByVal g As Graphics)
+        Dim oPen As Pen = Nothing
+        Dim oBrush As SolidBrush = Nothing
         On Error GoTo L1
         ' Style 0 draws a black outline filled with FillColor. Any other value draws a solid black
         ' square. Draw ignores Visible.
         If m_iStyle = 0 Then
-            g.DrawRectangle(New Pen(Color.Black), m_fX - 3, m_fY - 3, 5, 5)
-            g.FillRectangle(New SolidBrush(m_oFillColor), m_fX - 2, m_fY - 2, 4, 4)
+            oPen = New Pen(Color.Black)
+            oBrush = New SolidBrush(m_oFillColor)
+            g.DrawRectangle(oPen, m_fX - 3, m_fY - 3, 5, 5)
+            g.FillRectangle(oBrush, m_fX - 2, m_fY - 2, 4, 4)
         Else
-            g.FillRectangle(New SolidBrush(Color.Black), m_fX - 5, m_fY - 5, 5, 5)
+            oBrush = New SolidBrush(Color.Black)
+            g.FillRectangle(oBrush, m_fX - 5, m_fY - 5, 5, 5)
         End If
 
 L0:
+        If Not oPen Is Nothing Then oPen.Dispose()
+        If Not oBrush Is Nothing Then oBrush.Dispose()
         Exit Sub
 L1:
         m_iErrNumber = Err.Number
