@@ -235,7 +235,7 @@ Partial Public Class CveltaVia
         Else
             g_oOperator.SetBookForPrint(sheetName, printerName)
         End If
-        Me.AfterPrint()
+        If Not useCustom OrElse m_bCasePrinted Then Me.AfterPrint()
         Me.CloseBook(m_oActBook.FullName, True, False, False, "")
     End Sub
 

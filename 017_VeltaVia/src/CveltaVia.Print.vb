@@ -14,6 +14,8 @@ Imports ESPrinter3
 
 Partial Public Class CveltaVia
 
+    Private m_bCasePrinted As Boolean
+
 
     Private Sub Print_ShowPropSetup(Optional ByVal addr As String = "", Optional ByVal which As Integer = -1)
 
@@ -129,12 +131,12 @@ Err_:
 
         If useExcelPrint Then
             g_oOperator.Print()
+            Call AfterPrint()
         Else
             CasePrint_Custom_(False)
+            ' The print time is recorded only when the job was sent to the middleware.
+            If m_bCasePrinted Then Call AfterPrint()
         End If
-
-        ' The print time is recorded after either print path.
-        Call AfterPrint()
 
     End Sub
 
@@ -151,6 +153,7 @@ Err_:
         Dim OActBook As XlCaseBook '案件
 
         sPrt = ""
+        m_bCasePrinted = False
 
         '准备好打印条件（打印设置、配置）===========
 
@@ -195,6 +198,7 @@ Err_:
             m_bShowDialog = True
 
             CesControl.CasePrint(sPrt, sAddr, sCaseLab, sCaseFile, sxCaseName, printName)
+            m_bCasePrinted = True
 
             m_bShowDialog = False
 
@@ -253,12 +257,10 @@ Err_:
                     If sCaseLinkPath = "" Then GoTo 2
 
 
-                    ' CopyFile without overwrite fails when the target exists, so the old file is
-                    ' removed first.
-                    If My.Computer.FileSystem.FileExists(sDF) Then My.Computer.FileSystem.DeleteFile(sDF)
+                    ' CopyFile overwrites an existing target; the old file stays if the copy fails.
 
                     '通过Unc模式路径复制文件
-                    My.Computer.FileSystem.CopyFile(sCaseLinkPath, sDF)
+                    My.Computer.FileSystem.CopyFile(sCaseLinkPath, sDF, True)
 
 
                 End If
@@ -330,6 +332,11 @@ Err_:
                 nR4 = oMergeDependF.Rng.r2
                 nC3 = oMergeDependF.Rng.c1
                 nC4 = oMergeDependF.Rng.c2
+            Else
+                nR3 = 0
+                nR4 = 0
+                nC3 = 0
+                nC4 = 0
             End If
 
             ' The range passed on is the intersection of the field and the selection. For example,
