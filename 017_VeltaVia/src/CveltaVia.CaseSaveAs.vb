@@ -95,7 +95,7 @@ Partial Public Class CveltaVia
 
         ' Links are rewritten on the old book before RemoveCaseBook checks it in and drops it from
         ' m_oBooks. m_oActBook is read again afterwards, as the registered case.
-        Me.CaseSaveAsProcLinks(newRcId, rtId, newWiId)
+        Me.CaseSaveAsProcLinks(newRcId, newKK, newWiId)
         Me.RemoveCaseBook(newRcId)
         Dim casWt As XlCaseBook
         casWt = m_oActBook
