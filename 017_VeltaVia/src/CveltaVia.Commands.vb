@@ -136,6 +136,7 @@ ExitProc:
 
         If bk IsNot Nothing Then
             bk.EnableRefresh() '开启刷新
+            g_oOperator.ReFreshCell(True)
             Return
         End If
         g_oOperator.ReFreshCell(True)
