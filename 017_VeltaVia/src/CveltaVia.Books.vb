@@ -416,7 +416,7 @@ L1:
     End Sub
 
     Private Sub EchoMsgInExcel(ByVal msg As String, Optional ByVal icon As MessageBoxIcon = MessageBoxIcon.Information)
-        EchoMsg(msg, MessageBoxButtons.OK, LoadResString("提示"), MessageBoxIcon.None, MessageBoxDefaultButton.Button1)
+        EchoMsg(msg, MessageBoxButtons.OK, LoadResString("提示"), icon, MessageBoxDefaultButton.Button1)
     End Sub
 
     ''' <summary>
