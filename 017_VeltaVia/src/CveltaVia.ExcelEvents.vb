@@ -241,6 +241,7 @@ Partial Public Class CveltaVia
                 ActiveBookWithObj_(Nothing, onOpening)
             End If
         Catch ex As Exception
+            EchoError(ex, -1352, "workbook活动事件处理异常：", ExcelAppHwnd)
         End Try
     End Sub
 
