@@ -20,7 +20,7 @@ Partial Public Class CveltaVia
     Sub SheetFollowHyperlink(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, Optional ByVal closeAfterOpenLink As Boolean = False)
         ' Only case workbooks handle link clicks. Any other book type returns before error
         ' handling is set up.
-        If m_oActBook.BookType <> CESEnum_BookType.BkCase Then
+        If m_oActBook Is Nothing OrElse m_oActBook.BookType <> CESEnum_BookType.BkCase Then
             Exit Sub
         End If
 
@@ -109,12 +109,12 @@ Partial Public Class CveltaVia
                             Loop While oRs.eof = False
                         End If
                         oLink = oFld.m_oFldLinks.Item(strLinkRtId)
-                        ' With no matching route, the stored route is cleared. This Exit Sub skips
-                        ' ExitDeal, so closeAfterOpenLink does not close the book on this path.
+                        ' With no matching route, the stored route is cleared. This path goes to
+                        ' ExitDeal, so closeAfterOpenLink still closes the book.
                         If (oLink Is Nothing) OrElse String.IsNullOrEmpty(oLink.LinkRtId) Then
                             oFld.linkRtId = ""
                             oFld.linkRtName = ""
-                            Exit Sub
+                            GoTo ExitDeal
                         End If
                         ' Settings are copied only when the route changes. Clearing linkRtSql
                         ' makes the cached query and permission flags below get rebuilt for the
