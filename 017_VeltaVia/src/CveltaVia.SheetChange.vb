@@ -405,8 +405,10 @@ ErrDeal:
                 End If
             Loop
             If Len(strPop) = 0 Then Exit Sub
-            ' The running timer is dropped once due entries have been taken off the schedule.
+            ' The running timer is dropped once due entries have been taken off the schedule, and set
+            ' again for the next entry still queued.
             RemoveTimer()
+            If m_oExecTimeBySort.Count > 0 Then SetTime(CDate(m_oExecTimeBySort.GetKey(0)))
             Dim aryBooks() As String
             Dim oOpenedBook As XlCaseBook
             aryBooks = Split(strPop, vbTab)

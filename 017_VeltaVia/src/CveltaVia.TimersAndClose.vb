@@ -67,6 +67,7 @@ Partial Public Class CveltaVia
         Dim bCloseAfterSave As Boolean
         Dim sMsg As String = ""
         Dim oActBookBak As XlBook = Nothing
+        Dim bActBookSaved As Boolean = False
 
         Try
             'VBA运行中不处理
@@ -102,6 +103,9 @@ Partial Public Class CveltaVia
             End If
             '移除定时器
             RemoveTimingSaveTimer()
+            If m_oExecTimingSaveBySort.Count > 0 Then
+                Call SetTimingSaveTime(CDate(m_oExecTimingSaveBySort.GetKey(0)))
+            End If
 
             '按工作簿执行
             aExecFullName = Split(sExecBooks, ",")
@@ -117,6 +121,7 @@ Partial Public Class CveltaVia
             ' The loop points m_oActBook at each saved book, so the previous active book is kept
             ' here and put back in the Finally block.
             oActBookBak = m_oActBook
+            bActBookSaved = True
             For i = 0 To UBound(aExecFullName)
                 Try
                     oBook = CType(m_oBooks.Item(aExecFullName(i)), XlCaseBook)
@@ -126,15 +131,19 @@ Partial Public Class CveltaVia
                         If g_oOperator.HasSameBook(oBook.FileName) Then
                             m_oActBook = oBook
                             ' CloseAfterSave is forced to False only for the timed save and then
-                            ' put back. If the save throws, the restore is skipped and the Catch
-                            ' resets the book's timing save instead.
+                            ' put back. If the save throws, the value is still put back and the Catch
+                            ' also resets the book's timing save.
                             bCloseAfterSave = CType(m_oActBook, XlCaseBook).TmpProp.CloseAfterSave
                             CType(m_oActBook, XlCaseBook).TmpProp.CloseAfterSave = False
-                            oBook.ExecTimingSave(oCurTime)
-                            CType(m_oActBook, XlCaseBook).TmpProp.CloseAfterSave = bCloseAfterSave
+                            Try
+                                oBook.ExecTimingSave(oCurTime)
+                            Finally
+                                CType(m_oActBook, XlCaseBook).TmpProp.CloseAfterSave = bCloseAfterSave
+                            End Try
                         End If
                     End If
-                Catch
+                Catch ex As Exception
+                    EchoError(ex, , "ExecTimingSave", AppInstance.ExcelAppHwnd)
                     oBook.InitTimingSave()
                 End Try
             Next
@@ -145,7 +154,7 @@ Partial Public Class CveltaVia
                 g_oOperator.ShowMessage(sMsg)
             End If
 
-            If Not oActBookBak Is Nothing Then
+            If bActBookSaved Then
                 m_oActBook = oActBookBak
             End If
 
