@@ -53,7 +53,7 @@ Partial Public Class CveltaVia
             xlBook = m_oBooks.Item(fileName)
             ' The target book is made active before any question or save, so prompts and captions
             ' refer to it.
-            If Not Object.Equals(m_oActBook, xlBook) Then
+            If xlBook IsNot Nothing AndAlso Not Object.Equals(m_oActBook, xlBook) Then
                 ActiveBook_(xlBook.FullName, xlBook.FileName, False)
             End If
             ' True when no book was found or BookType is not positive. Only typed books skip the
@@ -183,6 +183,8 @@ Partial Public Class CveltaVia
             End Select
             Exit Sub
         Catch ex As Exception
+            cancel = True
+            EchoMsgInExcel(ex.Message, MessageBoxIcon.Exclamation)
             Exit Sub
         Finally
             ' UI is re-enabled only if GBSelect(False) returned True. If that call throws,
