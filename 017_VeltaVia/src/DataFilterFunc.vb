@@ -23,7 +23,7 @@ Public Class DataFilterFunc
             Case "CHG_UNIT"
                 GetColName = ResourceControl.LoadResString(5414)
             Case "CHG_TIME"
-                GetColName = ResourceControl.LoadResString(5406)
+                GetColName = ResourceControl.LoadResString(5415)
 
             Case "OBJ_X"
                 GetColName = ResourceControl.LoadResString(5423)
