@@ -100,4 +100,23 @@ Public Class MbFuncXmlTests
         Assert.Equal(EsMbConst.Enum_FuncOpType.dataQuery, read.opType)
         Assert.NotEqual(f.funcNo, read.funcNo)
     End Sub
+
+    ''' <summary>The older package (MbFuncs and MbTmp) keeps only the index fields that the target's tables hold, by their ids there.</summary>
+    <Fact>
+    Public Sub OlderPackageImportsTheTemplatesIndexByTheTargetsFieldIds()
+        Dim u As New ESUser With {.Id = 990000 + New Random().Next(9999), .Login = db.Unique("u")}
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(db.As(u), table)
+        Dim tabs As New ESRtTables()
+        tabs.Add(table)
+        Dim doc As New System.Xml.XmlDocument()
+        doc.LoadXml(String.Format("<MbModule><MbFuncs><MbFunc FuncName=""{0}"" LinkName=""{0}"" LinkType=""0"" OpType=""0""/></MbFuncs>" &
+            "<MbTmp Title=""T"" IndexDesc=""&lt;{1}.Item&gt;,&lt;{1}.Gone&gt;"" OnlyShowCompleteFlds=""0""><MbTables/></MbTmp></MbModule>", db.Unique("Func"), table.Name))
+
+        Dim funcs As New EsMbFuncs(db.App)
+        Assert.True(funcs.FromXml(doc.DocumentElement, tmp.RtId, tabs), funcs.ErrDescription)
+        Dim w As New cESParams()
+        w.SetText(0, "RtId", tmp.RtId)
+        Assert.Equal("<T" & table.Id & ".F" & table.Fields.Item(0).Id & ">", db.Dba().SelectTable("ES_MbTmp", "IndexSpec", w).fieldsText("IndexSpec"))
+    End Sub
 End Class
