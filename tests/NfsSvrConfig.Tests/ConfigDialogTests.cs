@@ -131,6 +131,11 @@ public class ConfigDialogTests
         // An empty first box stops the save before the mappings are looked at.
         Get<TextBox>(form, "TextBoxHost").Text = "";
         Assert.Equal(1, ClickOk(form));
+
+        // A size that is no number is refused the same way, with the mappings off.
+        Get<CheckBox>(form, "CheckBoxMappings").Checked = false;
+        Get<TextBox>(form, "TextBoxHost").Text = "12k";
+        Assert.Equal(1, ClickOk(form));
         Assert.False(form.IsDisposed);
         Assert.Equal(before, File.ReadAllText(IniPath));
         form.Close();
