@@ -21,6 +21,8 @@ Partial Public Class Appfunc_currentMsg
     Private m_oGetMessageFromServer As Thread
     '消息XML
     Private m_oXML As New System.Xml.XmlDocument()
+    '生成消息Key的随机数
+    Private m_oRandm As New Random()
 
 
     Protected Sub Page_Load1(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -35,8 +37,9 @@ Partial Public Class Appfunc_currentMsg
             If Not IsPostBack Then
                 ' The socket is kept in the session so the connection and receiver thread are
                 ' created once per session. If IM is off or the connection fails, Nothing is
-                ' stored and the attempt repeats on the next load.
-                If Session("ImSocket") Is Nothing Then
+                ' stored and the attempt repeats on the next load, as it does once the stored
+                ' socket has been closed.
+                If Session("ImSocket") Is Nothing OrElse Not CType(Session("ImSocket"), Socket).Connected Then
                     ConnIm()
                     NotifyLogin()
                     Session("ImSocket") = m_oLocalClient
@@ -95,8 +98,8 @@ Partial Public Class Appfunc_currentMsg
             Dim remindAccept As String = ""
             Dim decoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
             ' remindAccept carries the unfinished tail of earlier reads, so a message split across
-            ' reads is joined. A Receive of 0 bytes means the server closed the link. Any
-            ' exception ends the loop and releases the socket.
+            ' reads is joined. A Receive of 0 bytes means the server closed the link. Either that
+            ' or any exception ends the loop and releases the socket.
             While (True)
                 Dim strMsg As String = ""
                 ' The upper bound is 4096, so the buffer holds 4097 bytes.
@@ -110,6 +113,7 @@ Partial Public Class Appfunc_currentMsg
                 '判断服务器是否已断联, 服务端就会关闭, 接收到0字节的消息
                 If intRec = 0 Then
                     '连接断开
+                    Me.SocketDispose()
                     Exit While
                 End If
 
@@ -173,7 +177,7 @@ Partial Public Class Appfunc_currentMsg
 
                 sWflowUrl = String.Format(Me.m_sUrl, sAryInfo(4), sAryInfo(0), sAryInfo(1), Me.m_sAepUrl, sAryInfo(3), sAryInfo(2))
             Else
-                Dim oRandm As New Random()
+                Dim oRandm As Random = Me.m_oRandm
                 sWflowUrl = oRandm.Next()
                 '取一个随机数，用来做Key
             End If
