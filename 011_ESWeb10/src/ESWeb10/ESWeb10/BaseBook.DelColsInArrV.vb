@@ -59,7 +59,7 @@ Partial Public Class BaseBook
                 Next
                 colSpan = cc.Item("colSpan")
                 colMCount = colSpan - PubWeb.getProp(p, "mc", 0) - delNum - 1
-                colSpan = colSpan - delNum
+                colSpan = colSpan - delNum - Math.Min(colMCount, 0)
                 If colSpan > 1 Then
                     cc.Item("colSpan") = colSpan
                 Else

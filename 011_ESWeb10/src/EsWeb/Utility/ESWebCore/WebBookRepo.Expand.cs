@@ -666,7 +666,7 @@ namespace EsWeb.Utility.ESWebCore
                         // As in the row case, columns after the deletion are counted as
                         // cs - mergedC - delNum - 1.
                         int mergedTail = cs - Util.IntVal(c.mergedC) - delNum - 1;
-                        upCe.colSpan = (cs -= delNum) <= 1 ? null : cs.ToString();
+                        upCe.colSpan = (cs -= delNum + Math.Min(mergedTail, 0)) <= 1 ? null : cs.ToString();
                         if (mergedTail > 0)
                         {
                             for (int j = 0; j <= rs; j++)
