@@ -135,4 +135,12 @@ Public Class AdminTests
         Dim last As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
         Assert.True(Text.RegularExpressions.Regex.Matches(last, ">Logger<").Count = 5, last)
     End Sub
+
+    ''' <summary>The page of a site link (sys/DefinedUrl.aspx) opens without the query that the link list adds to it.</summary>
+    <Fact>
+    Public Sub TheLinkPageOpensWithoutItsQuery()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("sys/DefinedUrl.aspx")
+        Assert.True(page.StartsWith("200"), page)
+    End Sub
 End Class
