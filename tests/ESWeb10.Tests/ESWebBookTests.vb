@@ -22,5 +22,6 @@ Public Class ESWebBookTests
         Dim wiMsg As String = ""
         Assert.False(book.NewCase(AppSite.AppDb, t.RtId, 1, wiMsg))
         Assert.Contains("CaseNew: Field 'rtid' not defined in table ''", book.errDesc())
+        Assert.Equal(-1, book.errNumber())
     End Sub
 End Class
