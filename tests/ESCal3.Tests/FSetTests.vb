@@ -40,6 +40,21 @@ Public Class FSetTests
         Assert.Equal(#1/31/2023#, f.EDATE("2023-03-31", "-2", ""))
         Assert.Equal(#2/29/2024#, f.EOMONTH("2024-01-15", "1", ""))
         Assert.Equal(76, f.DAYS360("2011-01-15", "2011-03-31", "0", ""))
+        ' A holiday whose text lies inside an earlier one's (the 3rd inside the 31st) still counts.
+        Assert.Equal(21, f.NETWORKDAYS("2024-01-01", "2024-01-31", "2024-1-31", "2024-1-3", ""))
+        Assert.Equal(#2/28/2023#, f.EDATE("2023-01-30", "1", ""))
+        Assert.Equal(46, f.DAYS360("2011-02-15", "2011-03-31", "0", ""))
+        Assert.Equal(0.5, f.YEARFRAC("2020-01-01", "2020-07-01", ""))
+        Assert.Equal(1, f.WEEKNUM("2024-01-06", ""))
+        Assert.Equal(2, f.WEEKNUM("2024-01-07", ""))
+        Assert.Equal(40972.0, f.DATEVALUE1("2012.03.04", ""))
+    End Sub
+
+    <Fact>
+    Public Sub DEC2BIN_WritesNegativesAsTenBitTwosComplement()
+        Assert.Equal("101", f.DEC2BIN("5", ""))
+        Assert.Equal("1111111111", f.DEC2BIN("-1", ""))
+        Assert.Equal("1000000000", f.DEC2BIN("-512", ""))
     End Sub
 
     <Fact>
