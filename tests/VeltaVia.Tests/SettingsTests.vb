@@ -32,4 +32,20 @@ Public Class SettingsTests
         Assert.Equal("/srv/exports", SettingXmlHelper.GetDftPath(CESEnum_pathType.ExportTmpPath))
         Assert.Equal("", SettingXmlHelper.GetDftPath(CESEnum_pathType.ImportTmpPath))
     End Sub
+
+    <Fact>
+    Public Sub ListTreeExpandStatusIsReadBack()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("VeltaVia.Tests.settings"))
+        IO.Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "settings.xml"), "<Settings/>")
+        SettingXmlHelper.SetAppPath(dir)
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+
+        SettingXmlHelper.SetStdListTreeExpandStatus(st.loginInfo.userId, 7, 1)
+        SettingXmlHelper.SetStdListTreeExpandStatus(st.loginInfo.userId, 7, 1)
+        Assert.Equal(1, SettingXmlHelper.GetStdListTreeExpandStatus(st.loginInfo.userId, 7))
+        Dim saved As New System.Xml.XmlDocument()
+        saved.Load(IO.Path.Combine(dir, "settings.xml"))
+        Assert.Equal(1, saved.SelectNodes("//Std").Count)
+    End Sub
 End Class
