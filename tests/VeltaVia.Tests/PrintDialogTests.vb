@@ -45,4 +45,16 @@ Public Class PrintDialogTests
         Assert.Equal(DialogResult.Cancel, result)
         Assert.Equal("unchanged", options)
     End Sub
+
+    <Fact>
+    Public Sub PrintPropertiesOfATemplateGoUnderOnePrintDefinition()
+        Dim doc As New System.Xml.XmlDocument()
+        doc.LoadXml("<PRINT/>")
+        Dim root As System.Xml.XmlElement = doc.DocumentElement
+        ModESClient.PopulateRTPrintProp(root, New ESSheetProp With {.RtId = "7", .Sh = 1, .PropName = "Zoom", .PropValue1 = "80"})
+        ModESClient.PopulateRTPrintProp(root, New ESSheetProp With {.RtId = "7", .Sh = 1, .PropName = "Orientation", .PropValue1 = "2"})
+        Assert.Equal(1, root.SelectNodes("//RPT_NORMAL").Count)
+        Assert.Equal(2, ModPrint.Print_getSheetNode(root, "1").SelectNodes("PROPERTY").Count)
+    End Sub
+
 End Class
