@@ -57,4 +57,10 @@ Public Class PrintDialogTests
         Assert.Equal(2, ModPrint.Print_getSheetNode(root, "1").SelectNodes("PROPERTY").Count)
     End Sub
 
+    <Fact>
+    Public Sub PrintTitleRowOfASingleCellIsItsRow()
+        Dim cell As String = "", row As String = ""
+        ModPrint.Print_getAddress("Sheet1!$B$5", cell, row)
+        Assert.Equal("5", row)
+    End Sub
 End Class
