@@ -42,6 +42,22 @@ Public Class DiagramTests
         Assert.Equal(bc, g(b).Lines)
     End Sub
 
+    ''' <summary>A connector from a task's lower anchor to the left anchor of a task below and to its right goes down,
+    ''' then across into that task: its route is laid anew when an anchor is set, as a loaded diagram sets them.</summary>
+    <Fact>
+    Public Sub AConnectorFromTheLowerToTheLeftAnchorGoesDownThenAcross()
+        Dim g As New VeltaVia.ObtaTor.Uo_BaseGraphic()
+        Dim a As String = g.AddShape(40, 40, 7, "Start", "")
+        Dim b As String = g.AddShape(98, 118, 7, "Approve", "")
+        Dim ln As String = g.AddLine(a, b, 1, Color.Green)
+        Assert.Equal(5, g.Lines(ln).StartPId)
+        g.Lines(ln).EndPId = 7
+        Dim line As New Xml.XmlDocument()
+        line.LoadXml(g.Lines(ln).ToXml())
+        ' The first handle stands on the way down from the first task, the others on the way across to the second.
+        Assert.Equal("72,132,80,150,88,150", line.DocumentElement.GetAttribute("movePoint"))
+    End Sub
+
     Private Shared Sub Mouse(pb As PictureBox, handler As String, button As MouseButtons, x As Integer, y As Integer)
         GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pb, {New MouseEventArgs(button, 1, x, y, 0)})
     End Sub
