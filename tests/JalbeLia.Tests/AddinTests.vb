@@ -159,6 +159,18 @@ Public Class AddinTests
         Assert.True(xl.Interactive)
     End Sub
 
+    ''' <summary>The client follows a cell's link through the add-in's operator while the add-in has no book open: there
+    ''' is no case to follow it in, and the call returns.</summary>
+    <Fact>
+    Public Sub ALinkFollowedWithNoCaseOpenIsLeft()
+        Dim addIn As COMAddIn = Nothing
+        StartHost(addIn)
+        Dim st As CESTypeConnState
+        Dim opr = CType(SignIn(CType(addIn.Instance, Connect), st).ExcelOpt, JalbeLiaOperator)
+        opr.SheetFollowHyperlink(1, 1, 1, True)
+        Assert.Equal(0, opr.EsBookCount())
+    End Sub
+
     ''' <summary>055's launcher opens a work item: it starts the host, which loads the add-in, has the add-in log in
     ''' (its client, refused by the licence, calls nothing back; once the add-in's login has started it, the test signs in
     ''' behind the check as the client would), waits for the session and hands the work item to the add-in, whose facade
