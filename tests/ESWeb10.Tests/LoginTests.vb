@@ -171,6 +171,18 @@ Public Class PagesBeforeLoginTests
         End Using
     End Sub
 
+    ''' <summary>A check of the verification code uses the code up: a wrong answer is refused, and checking it again is told
+    ''' that there is no code (the browser fetches a new picture); an operation type that is no number answers an error.</summary>
+    <Fact>
+    Public Sub ACheckUsesTheVerificationCodeUp()
+        Using c = m_site.Client()
+            c.GetStringAsync("RequestUrl/getImgCode.aspx?sType=0").Wait()
+            Assert.Matches("""isOk"":false.*""errNum"":481", c.GetStringAsync("RequestUrl/getImgCode.aspx?sType=1&sSendVfCode=x").Result)
+            Assert.Matches("""isOk"":false.*""errNum"":480", c.GetStringAsync("RequestUrl/getImgCode.aspx?sType=1&sSendVfCode=x").Result)
+            Assert.Matches("""isOk"":false.*""errNum"":-2", c.GetStringAsync("RequestUrl/getImgCode.aspx?sType=verify").Result)
+        End Using
+    End Sub
+
     ''' <summary>The error window that a page's errWindow.errDebug opens shows the error's number and message, the message as text.</summary>
     <Fact>
     Public Sub TheErrorWindowShowsTheErrorAsText()
@@ -178,6 +190,14 @@ Public Class PagesBeforeLoginTests
             Dim page As String = c.GetStringAsync("Main/showError.aspx?errNumber=3859&errMessage=" & Uri.EscapeDataString("Disk ""D"" & tape full")).Result
             Assert.Contains(">3859<", page)
             Assert.Contains("Disk &quot;D&quot; &amp; tape full", page)
+        End Using
+    End Sub
+
+    ''' <summary>The error window opens without a message too, showing the number.</summary>
+    <Fact>
+    Public Sub TheErrorWindowOpensWithoutAMessage()
+        Using c = m_site.Client()
+            Assert.Contains(">3859<", c.GetStringAsync("Main/showError.aspx?errNumber=3859").Result)
         End Using
     End Sub
 
