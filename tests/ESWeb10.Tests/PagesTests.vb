@@ -72,4 +72,22 @@ Public Class PagesTests
         Dim menu As String = m_site.Pages.Open("Main/left_begin1.aspx?bannerId=91")
         Assert.Matches("href=""../main/todolist.aspx""[^>]*>待办工作</a>[\s\S]*href=""../Appfunc/havedone.aspx""[^>]*>已办工作</a>[\s\S]*href=""../Appfunc/doing.aspx""[^>]*>在办工作</a>", menu)
     End Sub
+
+    ''' <summary>The head shows a banner's name as text, markup and all, among the first two banners and in the dropdown of
+    ''' the rest.</summary>
+    <Fact>
+    Public Sub TheHeadShowsABannersNameAsText()
+        Dim clean As String = "delete from ES_Acl where ObjId between 93 and 95; delete from ES_Banner where BannerId between 93 and 95; delete from ES_BO where ObjId between 93 and 95"
+        m_site.AppSql(clean)
+        m_site.AppSql("insert into ES_BO (ObjId, ObjName, ObjType) values (93, 'One', 4), (94, 'Two', 4), (95, 'Three', 4)")
+        m_site.AppSql("insert into ES_Banner (BannerId, BannerName, BuiltIn, BuiltInId, OrdNo, ShowLeftTree) values (93, '<i>One</i>', 0, 0, 11, 1), (94, 'Two', 0, 0, 12, 1), (95, '<i>Three</i>', 0, 0, 13, 1)")
+        m_site.AppSql("insert into ES_Acl (AuthId, ObjId, UserId, RoleId, R) values (9393, 93, 1, 0, 1), (9494, 94, 1, 0, 1), (9595, 95, 1, 0, 1)")
+        Try
+            m_site.Pages.LogIn(AppSite.AppDb, 1)
+            Dim head As String = m_site.Pages.Open("Main/head.aspx")
+            Assert.True(head.Contains("&lt;i&gt;One&lt;/i&gt;") AndAlso head.Contains("&lt;i&gt;Three&lt;/i&gt;") AndAlso Not head.Contains("<i>"), head)
+        Finally
+            m_site.AppSql(clean)
+        End Try
+    End Sub
 End Class
