@@ -33,6 +33,9 @@ Public Class AdminTests
         For Each radio As String In form.Keys.Where(Function(k) k.StartsWith("rdo")).ToList()
             form.Remove(radio)
         Next
+        ' The page opened for a department fills in that department.
+        Assert.Equal("Logistics", form("txtDept"))
+        Assert.Equal("74", form("hidDeptId"))
         form("txtLogin") = login
         form("hidName") = "Kim Fisher"
         form("txtDept") = "Logistics"
