@@ -102,6 +102,17 @@ Public Class AdminTests
         Assert.Equal(0, m_site.AppRows("select 1 from ES_Dept where DeptName = 'Outbound'"))
     End Sub
 
+    ''' <summary>The departments page (sysDeptsSet.aspx) shows a department listed after its own sub-department under its
+    ''' parent, with its name.</summary>
+    <Fact>
+    Public Sub ADepartmentListedAfterItsSubDepartmentIsInTheTree()
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptNo, DeptName, Path, SuperId) select * from (values (82, 'R82', 'Receiving Dock', '.74.83.82.', 83), (83, 'R83', 'Receiving', '.74.83.', 74)) d where not exists (select 1 from ES_Dept where DeptId in (82, 83))")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("sys/sysDeptsSet.aspx")
+        Assert.Matches(">Logistics<[\s\S]*>Receiving<[\s\S]*>Receiving Dock<", page)
+    End Sub
+
     ''' <summary>A grant given on the rights page (sysTmpAuth.aspx, its save) to a user on a template is listed there with its rights.</summary>
     <Fact>
     Public Sub AGrantOnATemplateIsListed()
