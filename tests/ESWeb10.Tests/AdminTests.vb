@@ -132,6 +132,16 @@ Public Class AdminTests
         Dim page As String = m_site.Pages.Open(url)
         Assert.True(page.Contains(">Admin<"), page)
         Assert.Equal(2, Text.RegularExpressions.Regex.Matches(page, "id='chk' checked").Count)
+        ' Saved again with every grant removed, the template has none left.
+        form = Site.FormFields(page)
+        For Each button As String In form.Keys.Where(Function(k) k.StartsWith("btn")).ToList()
+            form.Remove(button)
+        Next
+        form("__EVENTTARGET") = "linkSave"
+        form("hidData") = ""
+        answer = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(answer.Contains("closeTmpAuth(true)"), answer)
+        Assert.DoesNotContain(">Admin<", m_site.Pages.Open(url))
     End Sub
 
     ''' <summary>The log page (log.aspx) pages a user's entries of a day: 25 entries make a first page of 20 and a last of 5.</summary>
