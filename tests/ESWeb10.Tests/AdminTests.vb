@@ -60,6 +60,21 @@ Public Class AdminTests
         Assert.True(members.Contains(">Admin<"), members)
     End Sub
 
+    ''' <summary>Deleting a role on the role list (sysRolesSet.aspx) asks to confirm with its name, also one with an apostrophe.</summary>
+    <Fact>
+    Public Sub DeletingARoleAsksWithItsName()
+        m_site.AppSql("insert into ES_Role (RoleId, RoleName, BuiltIn) select 91, 'Ops'' Desk', 0 where not exists (select 1 from ES_Role where RoleId = 91)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open("sys/sysRolesSet.aspx"))
+        For Each button As String In form.Keys.Where(Function(k) k.StartsWith("btn")).ToList()
+            form.Remove(button)
+        Next
+        form("hidSelIds") = "91|Ops' Desk"
+        form("btnDelete") = "Delete"
+        Dim answer As String = m_site.Pages.Open("sys/sysRolesSet.aspx", String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(answer.Contains("setDel('91','Ops\u0027 Desk','')"), answer)
+    End Sub
+
     ''' <summary>An account request (a user waiting for audit, as main_userreqN records it) is passed on sysRegUser.aspx into a
     ''' department, or rejected with the reason.</summary>
     <Fact>
