@@ -417,11 +417,11 @@ Partial Public Class ESFormat
 
         Select Case s
             Case "d1" '年月日
-                Txt = getDbnum1(CDate(sV).Year, False) & res.S00248 & getDbnum1(CDate(sV).Month, True) & res.S00249 & getDbnum1(CDate(sV).Day, True) & res.S00250
+                Txt = getDbnum1(CDate(sV).Year, False) & res.S00248 & getDbnum1ForDateTime(CDate(sV).Month, False) & res.S00249 & getDbnum1ForDateTime(CDate(sV).Day, False) & res.S00250
             Case "d2" '年月
-                Txt = getDbnum1(CDate(sV).Year, False) & res.S00248 & getDbnum1(CDate(sV).Month, True) & res.S00249
+                Txt = getDbnum1(CDate(sV).Year, False) & res.S00248 & getDbnum1ForDateTime(CDate(sV).Month, False) & res.S00249
             Case "d3" '月日
-                Txt = getDbnum1(CDate(sV).Month, True) & res.S00249 & getDbnum1(CDate(sV).Day, True) & res.S00250
+                Txt = getDbnum1ForDateTime(CDate(sV).Month, False) & res.S00249 & getDbnum1ForDateTime(CDate(sV).Day, False) & res.S00250
             Case "d4" 'yyyy-m-d
                 Txt = Format(CDate(sV), sNfl)
             Case "d5" 'yyyy-mm-dd
@@ -755,7 +755,7 @@ Partial Public Class ESFormat
 
                 f = ""
                 For i = 0 To ch.Length - 1
-                    If ch(i) <> "" Then
+                    If ch(i) <> ChrW(0) Then
                         f = f & CStr(ch(i))
                     End If
                 Next
@@ -803,7 +803,7 @@ Partial Public Class ESFormat
                 Dim s As String = oNode.GetAttribute("s")
 
                 sTxt = myFormatDateTime(s, f, sV)
-            ElseIf IsNumeric(sV) AndAlso oNode.GetAttribute("s") = "d7" Then
+            ElseIf IsNumeric(sV) AndAlso oNode.GetAttribute("s") = "d7" AndAlso Math.Round(CDbl(sV)) >= 1 AndAlso Math.Round(CDbl(sV)) <= 7 Then
                 sTxt = WeekdayName(CInt(sV), False, vbUseSystemDayOfWeek)
             Else
                 sTxt = sV

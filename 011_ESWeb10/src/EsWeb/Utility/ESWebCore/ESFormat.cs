@@ -323,14 +323,14 @@ namespace EsWeb.Utility.ESWebCore
             switch (s)
             {
                 case "d1":
-                    s1 = getDbnum1(dt.Year, false) + VBFuncs.GetString(rm, "R84025", "年") + getDbnum1(dt.Month, true) + VBFuncs.GetString(rm, "R84026", "月") +
-                        getDbnum1(dt.Day, true) + VBFuncs.GetString(rm, "R84027", "日");
+                    s1 = getDbnum1(dt.Year, false) + VBFuncs.GetString(rm, "R84025", "年") + getDbnum1ForDateTime(dt.Month, false) + VBFuncs.GetString(rm, "R84026", "月") +
+                        getDbnum1ForDateTime(dt.Day, false) + VBFuncs.GetString(rm, "R84027", "日");
                     break;
                 case "d2":
-                    s1 = getDbnum1(dt.Year, false) + VBFuncs.GetString(rm, "R80049", "年") + getDbnum1(dt.Month, true) + VBFuncs.GetString(rm, "R84026", "月");
+                    s1 = getDbnum1(dt.Year, false) + VBFuncs.GetString(rm, "R80049", "年") + getDbnum1ForDateTime(dt.Month, false) + VBFuncs.GetString(rm, "R84026", "月");
                     break;
                 case "d3":
-                    s1 = getDbnum1(dt.Month, true) + VBFuncs.GetString(rm, "R84026", "月") + getDbnum1(dt.Day, true) + VBFuncs.GetString(rm, "R84027", "日");
+                    s1 = getDbnum1ForDateTime(dt.Month, false) + VBFuncs.GetString(rm, "R84026", "月") + getDbnum1ForDateTime(dt.Day, false) + VBFuncs.GetString(rm, "R84027", "日");
                     break;
                 case "d4":
                     s1 = dt.ToString(sNfl);
