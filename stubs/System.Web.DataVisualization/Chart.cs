@@ -288,8 +288,11 @@ namespace System.Web.UI.DataVisualization.Charting
         }
     }
 
-    public partial class Chart
+    public partial class Chart : IDisposable
     {
+        // The stand-in keeps no drawing resources between calls: SaveImage releases its own.
+        public void Dispose() { }
+
         public ChartAreaCollection ChartAreas { get; } = new ChartAreaCollection();
         public SeriesCollection Series { get; } = new SeriesCollection();
         public TitleCollection Titles { get; } = new TitleCollection();

@@ -71,7 +71,7 @@ Public Class EsMsChart
         If tpRoot IsNot Nothing Then m_oTpRoot = tpRoot
 
         Dim chartarea As System.Web.UI.DataVisualization.Charting.ChartArea
-        Dim chart As New System.Web.UI.DataVisualization.Charting.Chart
+        Using chart As New System.Web.UI.DataVisualization.Charting.Chart
         chartarea = chart.ChartAreas.Add("DefaultArea")
 
         ' Rounded corners use the emboss skin and ignore any Border element. Without either, the
@@ -142,6 +142,7 @@ Public Class EsMsChart
 
         ' fileName must name a path the process can write to.
         chart.SaveImage(ChartNode.GetAttribute("fileName"), System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
+        End Using
     End Sub
     Private Shared Sub ExportOneSeries(ByVal chartCtl As Web.UI.DataVisualization.Charting.Chart _
             , ByVal seriesNode As Xml.XmlElement, ByVal mArrV As ArrayList, ByVal idx As Integer, ByVal seriesCount As Integer _
@@ -1207,15 +1208,15 @@ Public Class EsMsChart
                 vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Point
                 bShowMarker = True
             Case Excel.XlChartType.xlXYScatterLines
-                vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Spline
+                vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Line
                 bShowMarker = True
             Case Excel.XlChartType.xlXYScatterLinesNoMarkers
-                vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Spline
+                vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Line
             Case Excel.XlChartType.xlXYScatterSmooth
                 vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Spline
                 bShowMarker = True
             Case Excel.XlChartType.xlXYScatterSmoothNoMarkers
-                vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Line
+                vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Spline
             Case Excel.XlChartType.xlStockHLC
                 vChartType = Web.UI.DataVisualization.Charting.SeriesChartType.Stock
             Case Excel.XlChartType.xlStockOHLC
@@ -1373,8 +1374,10 @@ Public Class EsMsChart
     ''' An OWC code with no entry in the table throws.
     ''' </summary>
     Friend Shared Function owCType2xlType(ByVal owCType As Excel.owcChartType) As Excel.XlChartType
-        InitOwCType()
-        Return m_hOwcChartTypes(owCType)
+        SyncLock m_hOwcChartTypes
+            InitOwCType()
+            Return m_hOwcChartTypes(owCType)
+        End SyncLock
     End Function
     Private Shared Sub InitOwCType()
         If m_hOwcChartTypes.Count > 0 Then Return
@@ -1388,7 +1391,7 @@ Public Class EsMsChart
         m_hOwcChartTypes.Add(Excel.owcChartType.owcChartLineMarkersStacked, Excel.XlChartType.xlLineMarkersStacked)
         m_hOwcChartTypes.Add(Excel.owcChartType.owcChartLineMarkersStacked100, Excel.XlChartType.xlLIneMarkersStacked100)
         m_hOwcChartTypes.Add(Excel.owcChartType.owcChartPie, Excel.XlChartType.xlPie)
-        m_hOwcChartTypes.Add(Excel.owcChartType.owcChartPie3D, Excel.XlChartType.xlPieExploded)
+        m_hOwcChartTypes.Add(Excel.owcChartType.owcChartPie3D, Excel.XlChartType.xl3Dpie)
         m_hOwcChartTypes.Add(Excel.owcChartType.owcChartBarClustered, Excel.XlChartType.xlBarClustered)
         m_hOwcChartTypes.Add(Excel.owcChartType.owcChartBarStacked, Excel.XlChartType.xlBarStacked)
         m_hOwcChartTypes.Add(Excel.owcChartType.owcChartBarStacked100, Excel.XlChartType.xlBarStacked100)

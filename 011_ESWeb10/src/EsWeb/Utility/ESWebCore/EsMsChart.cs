@@ -93,8 +93,9 @@ namespace EsWeb.Utility.ESWebCore
 
         private static void InitOwCType()
         {
-            // The map is filled once and then reused. The check-then-add on a shared static
-            // dictionary has no locking.
+            // The map is filled once, under its lock, and then only read.
+            lock (m_hOwcChartTypes)
+            {
             if (m_hOwcChartTypes.Count > 0)
                 return;
             m_hOwcChartTypes.Add(owcChartType.chChartTypeColumnClustered, XlChartType.xlColumnClustered);
@@ -128,6 +129,7 @@ namespace EsWeb.Utility.ESWebCore
             m_hOwcChartTypes.Add(owcChartType.chChartTypeRadarLineMarkers, XlChartType.xlRadarMarkers);
             m_hOwcChartTypes.Add(owcChartType.chChartTypeTree, XlChartType.xlTree);
             m_hOwcChartTypes.Add(owcChartType.chChartSunBurst, XlChartType.xlSunBurst);
+            }
         }
 
         public static XlChartType GetowCType2xlType(owcChartType owCType)
@@ -179,6 +181,8 @@ namespace EsWeb.Utility.ESWebCore
                 m_oTpRoot = tpRoot;
             }
             Chart ChartCtl = new Chart();
+            using (ChartCtl)
+            {
             ChartArea ChartArea = ChartCtl.ChartAreas.Add("DefaultArea");
 
             // RoundedCorners takes priority. An explicit Border element is ignored when it is set.
@@ -282,6 +286,7 @@ namespace EsWeb.Utility.ESWebCore
             // The file is written to the path in the fileName attribute, overwriting any existing
             // file.
             ChartCtl.SaveImage(filePath, ChartImageFormat.Png);
+            }
 
         }
 
@@ -1787,15 +1792,18 @@ namespace EsWeb.Utility.ESWebCore
                     bIs3D = true;
                     break;
                 case XlChartType.xlXYScatterSmooth:
-                case XlChartType.xlXYScatterLines:
                     chartType = SeriesChartType.Spline;
                     bShowMarker = true;
                     break;
-                case XlChartType.xlXYScatterSmoothNoMarkers:
+                case XlChartType.xlXYScatterLines:
                     chartType = SeriesChartType.Line;
+                    bShowMarker = true;
+                    break;
+                case XlChartType.xlXYScatterSmoothNoMarkers:
+                    chartType = SeriesChartType.Spline;
                     break;
                 case XlChartType.xlXYScatterLinesNoMarkers:
-                    chartType = SeriesChartType.Spline;
+                    chartType = SeriesChartType.Line;
                     break;
                 case XlChartType.xlAreaStacked:
                     chartType = SeriesChartType.StackedArea;
