@@ -28,4 +28,12 @@ Public Class WorkItemTests
         Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
         Assert.Contains("Error in cESM.DealWis: Field 'tid' not defined in table ''", Uri.UnescapeDataString(answer.Replace("+", " ")))
     End Sub
+
+    ''' <summary>A work item's process state page (ProcStateTree_.aspx) opens without a referrer, as when its address is typed in.</summary>
+    <Fact>
+    Public Sub TheProcessStatePageOpensWithoutAReferrer()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("Appfunc/ProcStateTree_.aspx")
+        Assert.True(page.StartsWith("200"), page)
+    End Sub
 End Class
