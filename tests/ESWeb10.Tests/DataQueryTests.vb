@@ -124,9 +124,9 @@ Public Class DataQueryTests
         Return Ask(method, args, Net.HttpStatusCode.OK)
     End Function
 
-    Private Function Ask(method As String, args As String, status As Net.HttpStatusCode) As String
+    Private Function Ask(method As String, args As String, status As Net.HttpStatusCode, Optional users As String = "<User name=""crm"" password=""s3"" />") As String
         File.WriteAllText(Path.Combine(m_site.Root, "WebServiceConfig.xml"),
-            "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users><User name=""crm"" password=""s3"" /></Users></Security></WebServiceConfig>")
+            "<WebServiceConfig enableWebService=""true""><Security enableUserAuthentication=""true""><Users>" & users & "</Users></Security></WebServiceConfig>")
         Dim soap As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
             "<soap:Header><MySoapHeader xmlns=""http://www.dormero.com/""><User>crm</User><Password>s3</Password></MySoapHeader></soap:Header>" &
             "<soap:Body><" & method & " xmlns=""http://www.dormero.com/""><db>" & AppSite.AppDb & "</db>" & args & "</" & method & "></soap:Body></soap:Envelope>"
@@ -148,6 +148,14 @@ Public Class DataQueryTests
         m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT1', 1, 0)")
         Dim body As String = AskAsListedCaller("GetToDoListByLoginName", "<loginName>Admin</loginName><outerFields></outerFields><orderBy></orderBy>")
         Assert.True(body.Contains("Check the delivery note"), body)
+    End Sub
+
+    ''' <summary>A comment among the users of WebServiceConfig.xml is passed over: the caller listed after it is served.</summary>
+    <Fact>
+    Public Sub ACommentAmongTheServicesUsersIsPassedOver()
+        Dim body As String = Ask("GetToDoListByLoginName", "<loginName>Admin</loginName><outerFields></outerFields><orderBy></orderBy>", Net.HttpStatusCode.OK,
+            "<!-- the CRM --><User name=""crm"" password=""s3"" />")
+        Assert.DoesNotContain("soap:Fault", body)
     End Sub
 
     ''' <summary>A template's reports (ES_v_Reports) come a page at a time, newest first.</summary>
