@@ -75,6 +75,15 @@ Public Class AdminTests
         Assert.True(answer.Contains("setDel('91','Ops\u0027 Desk','')"), answer)
     End Sub
 
+    ''' <summary>The role picker's user list (SelGrid.aspx) lists the users of every role asked for, also after a role without users.</summary>
+    <Fact>
+    Public Sub TheUsersOfEachRoleAreListedAfterARoleWithoutUsers()
+        m_site.AppSql("insert into ES_Role (RoleId, RoleName, BuiltIn, BuiltInId) select 77, 'Auditors', 0, 0 where not exists (select 1 from ES_Role where RoleId = 77)")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("SelGrid.aspx?p=Role&u=77,2")
+        Assert.True(page.Contains(">Admin<"), page)
+    End Sub
+
     ''' <summary>An account request (a user waiting for audit, as main_userreqN records it) is passed on sysRegUser.aspx into a
     ''' department, or rejected with the reason.</summary>
     <Fact>
