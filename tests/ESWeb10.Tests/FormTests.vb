@@ -23,6 +23,22 @@ Public Class FormTests
         Assert.Contains("showError.aspx?errMessage=Error in cESM.CaseNew: Field 'rtid' not defined in table ''", System.Web.HttpUtility.UrlDecode(page))
     End Sub
 
+    ''' <summary>A form's cells show their values in the template's formats (ESFormat over the template's sts): a date in
+    ''' Chinese numerals (style d1) without a zero after the tens, and a negative number in the format's negative section.</summary>
+    <Fact>
+    Public Sub TheFormsCellsShowDatesInNumeralsAndNegativeNumbersInTheirSection()
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml("<sts><st flds='1' t='3' s='d1' nfl='yyyy-m-d'/><st flds='2' t='1' nfl='0.00;(0.00)'/></sts>")
+        Dim format As New Global.ESWeb10.ESWeb10.ESFormat(doc.DocumentElement)
+        Dim shown = Function(fld As String, v As String) As String
+                        Dim txt As String = ""
+                        Assert.True(format.getValByStyle(fld, v, txt))
+                        Return txt
+                    End Function
+        Assert.Equal("二〇二四年十月二十日", shown("1", "2024-10-20"))
+        Assert.Equal("(5.00)", shown("2", "-5"))
+    End Sub
+
     ''' <summary>Importing a workbook into a form begins with its upload (UpLoadImportExcel.aspx), which keeps an Excel file
     ''' for the import and refuses a binary workbook (.xlsb) or a file that is no workbook, with the reason (its answer
     ''' is escaped JSON, as JsonTools.toJson gives it by default).</summary>
