@@ -292,6 +292,12 @@ Public Class xlOperator
         m_oXl.Interactive = enable
     End Function
 
+    ''' <summary>A book is open for selection (it is not saved then); GBSelect(False) ends that and returns whether the
+    ''' host's input is to be given back. Nothing opens a book for selection, so none is.</summary>
+    Public Function GBSelect(Optional ByVal selecting As Boolean = False) As Boolean
+        Return False
+    End Function
+
     ''' <summary>The host's caption (the open case's file name).</summary>
     Public Function GetXlCmdText() As String
         Return CStr(m_oXl.Caption)
