@@ -297,7 +297,7 @@ Partial Public Class RequestUrl_applyRules
     ''' quote it lacks. If it has both, it is split with concat(). For example, a'b"c becomes
     ''' concat('a',"'",'b"c'). Nothing becomes ''.
     ''' </summary>
-    Private Shared Function XPathLiteral(ByVal s As String) As String
+    Friend Shared Function XPathLiteral(ByVal s As String) As String
         If s Is Nothing Then s = ""
         If Not s.Contains("'") Then Return "'" & s & "'"
         If Not s.Contains("""") Then Return """" & s & """"

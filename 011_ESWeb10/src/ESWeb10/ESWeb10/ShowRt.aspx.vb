@@ -111,7 +111,7 @@ Public Class ShowRt
         For iMenubc = 0 To iMenueb
             s = sDirtorys(iMenubc)
             If iMenubc = 0 Then
-                iMenuElement = oMenuRoot.SelectSingleNode("menu[@text=" & XPathLiteral(s) & "]")
+                iMenuElement = oMenuRoot.SelectSingleNode("menu[@text=" & RequestUrl_applyRules.XPathLiteral(s) & "]")
                 If iMenuElement Is Nothing Then
                     iMenuElement = oXml.CreateElement("menu")
                     oMenuRoot.AppendChild(iMenuElement)
@@ -121,7 +121,7 @@ Public Class ShowRt
                 End If
                 oParentElement = iMenuElement
             Else
-                iMenuElement = oParentElement.SelectSingleNode("menu[@text=" & XPathLiteral(s) & "]")
+                iMenuElement = oParentElement.SelectSingleNode("menu[@text=" & RequestUrl_applyRules.XPathLiteral(s) & "]")
                 If iMenuElement Is Nothing Then
                     iMenuElement = oXml.CreateElement("menu")
                     oParentElement.AppendChild(iMenuElement)
@@ -138,12 +138,6 @@ Public Class ShowRt
         iMenuElement.SetAttribute("Mid", menuID)
         iMenuElement.SetAttribute("img", img)
     End Sub
-
-    Private Function XPathLiteral(ByVal s As String) As String
-        If s.IndexOf("'") < 0 Then Return "'" & s & "'"
-        If s.IndexOf("""") < 0 Then Return """" & s & """"
-        Return "concat('" & s.Replace("'", "', ""'"", '") & "')"
-    End Function
 
 
     ''' <summary>

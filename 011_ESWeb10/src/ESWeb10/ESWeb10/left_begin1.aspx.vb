@@ -183,7 +183,7 @@ Partial Public Class left_begin1
         Dim iTotal As Integer
         Dim oTmp As XmlElement
 
-        Dim oMenuP As XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@path=" & XPathLiteral(sFullDirectory) & "]")
+        Dim oMenuP As XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@path=" & RequestUrl_applyRules.XPathLiteral(sFullDirectory) & "]")
 
         If oMenuP Is Nothing Then
             If sFullDirectory.IndexOf(",") < 0 Then
@@ -200,7 +200,7 @@ Partial Public Class left_begin1
                     ReDim aTemp(iIndex)
                     Array.Copy(menuS, 0, aTemp, 0, iIndex + 1)
                     sFullDirectory = Join(aTemp, ",")
-                    oTmp = oMenuP.SelectSingleNode("menu[@path=" & XPathLiteral(sFullDirectory) & "]")
+                    oTmp = oMenuP.SelectSingleNode("menu[@path=" & RequestUrl_applyRules.XPathLiteral(sFullDirectory) & "]")
                     If oTmp Is Nothing Then
                         oTmp = NewNode(oMenuP, sMenuName, "", imgType.none, sFullDirectory)
                     End If
@@ -442,7 +442,7 @@ Partial Public Class left_begin1
         Next
 
         For Each oKV As KeyValuePair(Of String, Integer) In dicTotaltodo
-            oSub = CType(oTodoRoot.SelectSingleNode("menu[@text=" & XPathLiteral(oKV.Key) & "]"), XmlElement)
+            oSub = CType(oTodoRoot.SelectSingleNode("menu[@text=" & RequestUrl_applyRules.XPathLiteral(oKV.Key) & "]"), XmlElement)
             If oSub IsNot Nothing Then
                 oSub.SetAttribute("text", oSub.GetAttribute("text") & " (" & oKV.Value.ToString & ")")
                 readCount = dicTotaltodo(oKV.Key & "_readcount")
@@ -855,12 +855,6 @@ Partial Public Class left_begin1
 
     Private Function GetUserOption() As CESType_UserOption
         Return thisConn.m_oUserOption
-    End Function
-
-    Private Function XPathLiteral(ByVal s As String) As String
-        If s.IndexOf("'") < 0 Then Return "'" & s & "'"
-        If s.IndexOf("""") < 0 Then Return """" & s & """"
-        Return "concat('" & s.Replace("'", "',""'"",'") & "')"
     End Function
 
 End Class
