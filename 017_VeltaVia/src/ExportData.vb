@@ -3,8 +3,8 @@ Option Compare Text
 Public Class ExportData
 
     Friend Shared Sub ExportToTxt(ByVal multiFile As Boolean, ByVal tabName As String, ByVal grd As Ocx11.MyGrid, ByVal realType As CESEnum_DataTvType, ByVal hiddenCols As String, ByVal wftId As Integer, ByVal state As CESEnum_wiState, ByVal state1 As CESEnum_wiState1, ByVal tabs As ESRtTables, ByVal rcId As Integer, ByVal wiId As Integer, ByVal canExport As Integer, ByVal exportT As Boolean)
-        ' Any failing statement is skipped and execution continues with the next one.
-        On Error Resume Next
+        ' Any failing statement passes control to ErrHand.
+        On Error GoTo ErrHand
         Dim multi, exportAble, exportTmp As Boolean
         Dim col, vPos, k, rowc, colCount, cArr, r As Integer
         Dim c As Integer
@@ -49,15 +49,15 @@ Public Class ExportData
             SettingXmlHelper.SetDftPath(CESEnum_pathType.ExportData, fn)
         End If
 
-        ' Only when the text after the last dot has no backslash is ".txt" appended to filePath.
+        ' Only when the file name after the last backslash has no dot is ".txt" appended to filePath.
         ' fName and fld are used only for the per-table file names built below.
-        k = InStrRev(filePath, ".")
+        k = InStrRev(filePath, "\")
         If k >= 0 And k < Len(filePath) Then
             fStr = Mid(filePath, k + 1)
         Else
             fStr = filePath
         End If
-        k = InStrRev(fStr, "\")
+        k = InStrRev(fStr, ".")
         If k > 0 Then
             fName = Left(fStr, k - 1)
             fld = Mid(fStr, k)
@@ -98,14 +98,18 @@ Public Class ExportData
             With tabs.Item(0)
                 For k = 0 To .Fields.Count - 1
                     If .Fields.Item(k).BaseType = CESEnum_BaseType.CES_RLFBase Then
-                        AppItemToList(.Fields.Item(k).Name, tmpCols, vbCrLf, False)
+                        If String.IsNullOrEmpty(.Fields.Item(k).Alias) Then
+                            AppItemToList(.Fields.Item(k).Name, tmpCols, vbCrLf, False)
+                        Else
+                            AppItemToList(.Fields.Item(k).Alias, tmpCols, vbCrLf, False)
+                        End If
                     End If
                 Next
             End With
         End If
         Dim wiIds As String = String.Empty
         Dim rcIds As String = String.Empty
-        multi = (realType = CESEnum_DataTvType.TmpRW Or realType = CESEnum_DataTvType.TmpRWC Or realType = CESEnum_DataTvType.TmpRO Or realType = CESEnum_DataTvType.Todo Or realType = CESEnum_DataTvType.Done) And tabs.Count > 1
+        multi = (realType = CESEnum_DataTvType.TmpRW Or realType = CESEnum_DataTvType.TmpRWC Or realType = CESEnum_DataTvType.TmpRO Or realType = CESEnum_DataTvType.Todo Or realType = CESEnum_DataTvType.Done) AndAlso tabs.Count > 1
         rowc = grd.RowCount
         exportTmp = exportT
         cArr = 0
@@ -208,6 +212,8 @@ Public Class ExportData
                             rs.MoveNext()
                         End If
                     Next
+                    rs.Dispose()
+                    rs = Nothing
                 Else
                     arrWiIds = wiIds.Split(",")
                     For c = 0 To arrWiIds.Length - 1
@@ -242,6 +248,8 @@ Public Class ExportData
                                 End If
                             Next
                         End If
+                        rs.Dispose()
+                        rs = Nothing
                     Next
 
                 End If
@@ -262,7 +270,9 @@ Public Class ExportData
         ErrorControl.EchoMsg(ResourceControl.LoadResString(CStr(27649)))
         
 GoExit:
+        If f IsNot Nothing Then f.Dispose()
         f = Nothing
+        If rs IsNot Nothing Then rs.Dispose()
         rs = Nothing
         Exit Sub
 ErrHand:
