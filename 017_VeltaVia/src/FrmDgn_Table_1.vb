@@ -298,7 +298,7 @@ ErrHand:
 
         grd.Rows.RemoveAt(iRow)
         ' After a removal, the row above becomes current and decides whether Delete stays enabled.
-        If iRow > 1 Then
+        If iRow > 0 Then
             grd.SelectedRow(iRow - 1)
             Me.cmdDelete.Enabled = CanDelete(iRow - 1)
         End If
