@@ -40,7 +40,7 @@ Public Class FrmPub_SelectDept
         m_bRelaSub = relaSub
         ' Unit administrators who are not system administrators see only their own branch, unless
         ' the caller asked for all units.
-        If Not (goUser Is Nothing) AndAlso goUser.IsDeptAdmin And Not goUser.IsAdministrator And Not m_bAllDepts Then
+        If Not (goUser Is Nothing) AndAlso goUser.IsDeptAdmin AndAlso Not goUser.IsAdministrator AndAlso Not m_bAllDepts Then
             m_sRootId = g_newConnState.loginInfo.chargeDeptId
         End If
         Me.ShowDialog()
