@@ -27,12 +27,12 @@ Public Class TvNodeKey
         Dim s As String
         If p > 0 Then
             s = Mid(tvKey, 1, p - 1)
-            realKey = Mid(tvKey, p + 1)
+            realKey = Mid(tvKey, p + 3)
         Else
             s = tvKey
             realKey = ""
         End If
-        tp = CInt(Mid(s, 2))
+        tp = CInt(Mid(s, 3))
     End Sub
 
     Friend Shared Sub AddClassToTree_(ByRef tv As Ocx11.MyTree, classFullName As String, Optional key As String = "", Optional tp As CESEnum_DataTvType = CESEnum_DataTvType.Folder)
