@@ -20,6 +20,7 @@ Public Class Uo_BaseGraphic
     Private m_fMinScollH As Single
 
     Private m_oBGImg As Image
+    Private m_sBGCopy As String
 #End Region
 
 #Region "事件定义"
@@ -274,7 +275,7 @@ Public Class Uo_BaseGraphic
     End Sub
     Public Sub DrawAll()
         Dim iIndex As Integer, ii As Integer
-        Dim g As Graphics
+        Dim g As Graphics = Nothing
         Dim b As Bitmap
         Try
             picGraphic.Refresh()
@@ -296,10 +297,13 @@ Public Class Uo_BaseGraphic
                     CType(m_oLines.Item(ii), CLine).Draw(g)
                 Next ii
             End If
+            Dim oOldImg As Image = picGraphic.Image
             picGraphic.Image = b
-            g.Dispose()
+            If oOldImg IsNot Nothing Then oOldImg.Dispose()
         Catch ex As Exception
             EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If g IsNot Nothing Then g.Dispose()
         End Try
     End Sub
 
@@ -462,7 +466,7 @@ Public Class Uo_BaseGraphic
     End Function
     Public Function AddShape(ByVal x As Single, ByVal y As Single, ByVal iShape As Integer, ByVal txt As String, ByVal imgPath As String, Optional ByVal sKey As String = "", Optional ByVal textAlign As CESEnum_TextAlign = 1) As String
         Dim oShape As CShape
-        Dim oGraphics As Graphics
+        Dim oGraphics As Graphics = Nothing
         Dim oFont As New Font("宋体", 10)
         Dim sSize As New SizeF()
         Dim iNum As Integer
@@ -502,6 +506,9 @@ Public Class Uo_BaseGraphic
         Catch ex As Exception
             AddShape = ""
             EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If oGraphics IsNot Nothing Then oGraphics.Dispose()
+            oFont.Dispose()
         End Try
 
     End Function
@@ -527,7 +534,7 @@ Public Class Uo_BaseGraphic
     End Function
     Public Sub UpdateShape(ByVal sKey As String, ByVal txt As String, ByVal imgPath As String, Optional ByVal textAlign As Integer = 1)
         Dim oShape As New CShape()
-        Dim oGraphics As Graphics
+        Dim oGraphics As Graphics = Nothing
 
         Try
             oGraphics = picGraphic.CreateGraphics()
@@ -539,6 +546,8 @@ Public Class Uo_BaseGraphic
             DrawAll()
         Catch ex As Exception
             EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If oGraphics IsNot Nothing Then oGraphics.Dispose()
         End Try
     End Sub
     Public Sub RemoveLine(ByVal sKey As String)
@@ -636,7 +645,7 @@ Public Class Uo_BaseGraphic
             iIndex = m_oShapes.Count
             If iIndex > 0 Then
                 For ii = 1 To iIndex Step 1
-                    oShape = CShape(m_oShapes(ii))
+                    oShape = DirectCast(m_oShapes(ii), CShape)
                     sXml = oShape.ShapesToXml
                     ' xmlElement is never attached to xmlDoc, so each LoadXml replaces only the
                     ' parsed fragment. Its root can then be moved under Nodes because it has
@@ -653,7 +662,7 @@ Public Class Uo_BaseGraphic
             iIndex = m_oLines.Count
             If iIndex > 0 Then
                 For ii = 1 To iIndex Step 1
-                    oLine = CLine(m_oLines(ii))
+                    oLine = DirectCast(m_oLines(ii), CLine)
                     sXml = oLine.LinesToXml
                     xmlDoc.LoadXml(sXml)
                     xmlNode = xmlDoc.DocumentElement
@@ -738,7 +747,9 @@ Public Class Uo_BaseGraphic
                         .Text = xmlNode.GetAttribute("Text")
                         ' Position and size are passed as absolute values, while the extent above
                         ' uses the signed ones.
-                        .Add(Math.Abs(nodeX), Math.Abs(nodeY), Me, picGraphic.CreateGraphics(), Math.Abs(width), Math.Abs(height))
+                        Using oG As Graphics = picGraphic.CreateGraphics()
+                            .Add(Math.Abs(nodeX), Math.Abs(nodeY), Me, oG, Math.Abs(width), Math.Abs(height))
+                        End Using
                         .Key = xmlNode.GetAttribute("Key")
                         .Style = xmlNode.GetAttribute("Style")
                         .Selected = CBool(xmlNode.GetAttribute("Selected"))
@@ -1156,8 +1167,13 @@ Public Class Uo_BaseGraphic
 
             IO.File.Copy(imgPath, newPath)
 
+            Dim oOldImg As Image = m_oBGImg
+            Dim sOldCopy As String = m_sBGCopy
             m_oBGImg = Image.FromFile(newPath)
+            m_sBGCopy = newPath
             picGraphic.BackgroundImage = m_oBGImg
+            If oOldImg IsNot Nothing Then oOldImg.Dispose()
+            If Not String.IsNullOrEmpty(sOldCopy) Then IO.File.Delete(sOldCopy)
 
         Catch ex As Exception
         End Try
@@ -1171,6 +1187,10 @@ Public Class Uo_BaseGraphic
         If m_oBGImg IsNot Nothing Then
             m_oBGImg.Dispose()
             m_oBGImg = Nothing
+        End If
+        If Not String.IsNullOrEmpty(m_sBGCopy) Then
+            IO.File.Delete(m_sBGCopy)
+            m_sBGCopy = Nothing
         End If
     End Sub
 #End Region

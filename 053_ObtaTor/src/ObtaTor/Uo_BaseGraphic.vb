@@ -345,7 +345,7 @@ Public Class Uo_BaseGraphic
         Dim i As Integer
         Dim lCount As Integer
         Dim b As System.Drawing.Bitmap
-        Dim gP As System.Drawing.Graphics
+        Dim gP As System.Drawing.Graphics = Nothing
         Try
 
             picGraphic.Refresh()
@@ -385,9 +385,10 @@ Public Class Uo_BaseGraphic
             End Try
 
             picGraphic.Image = b
-            Call gP.Dispose()
         Catch ex As Exception
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If gP IsNot Nothing Then gP.Dispose()
         End Try
     End Sub
     Private Sub picGraphic_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picGraphic.MouseMove
@@ -638,7 +639,7 @@ Public Class Uo_BaseGraphic
     End Function
     Public Function AddShape(ByVal x As Single, ByVal y As Single, ByVal iShape As Integer, ByVal txt As String _
                              , ByVal imgPath As String, Optional ByVal sKey As String = "", Optional ByVal textAlign As CESEnum_TextAlign = CESEnum_TextAlign.alignMiddle, Optional ByVal nodeStyle As String = "") As String
-        Dim g As System.Drawing.Graphics
+        Dim g As System.Drawing.Graphics = Nothing
         Dim s As CShape
         Dim l As Integer
 
@@ -683,6 +684,9 @@ Public Class Uo_BaseGraphic
         Catch ex As Exception
             AddShape = ""
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If g IsNot Nothing Then g.Dispose()
+            hStyle.Dispose()
         End Try
     End Function
 
@@ -692,7 +696,7 @@ Public Class Uo_BaseGraphic
     ''' </summary>
     Public Function AddShape(ByVal x As Integer, ByVal y As Integer, ByVal shape As CShape) As String
         Dim s As CShape
-        Dim g As System.Drawing.Graphics
+        Dim g As System.Drawing.Graphics = Nothing
         Try
             g = picGraphic.CreateGraphics()
 
@@ -707,12 +711,14 @@ Public Class Uo_BaseGraphic
         Catch ex As Exception
             AddShape = ""
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If g IsNot Nothing Then g.Dispose()
         End Try
     End Function
     Public Sub UpdateShape(ByVal sKey As String, ByVal txt As String, ByVal imgPath As String _
                            , Optional ByVal textAlign As Integer = 1, Optional ByVal nodeStyle As String = "")
         Dim shape As CShape
-        Dim g As System.Drawing.Graphics
+        Dim g As System.Drawing.Graphics = Nothing
 
         Try
             shape = New CShape
@@ -733,6 +739,8 @@ Public Class Uo_BaseGraphic
             DrawAll()
         Catch ex As Exception
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
+        Finally
+            If g IsNot Nothing Then g.Dispose()
         End Try
     End Sub
     Public Sub RemoveLine(ByVal sKey As String)
@@ -959,7 +967,9 @@ Public Class Uo_BaseGraphic
                         .AddLine(elShape.GetAttribute("lines"))
                         .Text = elShape.GetAttribute("text")
                         ' Negative saved positions and sizes are loaded as their absolute values.
-                        .Add(Math.Abs(oX), Math.Abs(oY), Me, picGraphic.CreateGraphics, Math.Abs(w), Math.Abs(h))
+                        Using g As System.Drawing.Graphics = picGraphic.CreateGraphics
+                            .Add(Math.Abs(oX), Math.Abs(oY), Me, g, Math.Abs(w), Math.Abs(h))
+                        End Using
                         .Key = elShape.GetAttribute("key")
                         ' Defaults for absent attributes are shape style 7, not selected, center
                         ' alignment, font 1, color 0 and bgcolor 0.
