@@ -258,13 +258,13 @@ Public Class Uo_PageData
         m_iState1Idx = -1
         ' -1 means the column is absent, and RowPostPaint then skips the mark.
         If Me.grdDetail.Columns.Contains(LS(196478)) Then
-            m_iState1Idx = Me.grdDetail.Columns(LS(196496)).DisplayIndex
+            m_iState1Idx = Me.grdDetail.Columns(LS(196496)).Index
         End If
 
         '已读,未读
         m_iHaveReadIdx = -1
         If Me.grdDetail.Columns.Contains(LS(196514)) Then
-            m_iHaveReadIdx = Me.grdDetail.Columns(LS(196528)).DisplayIndex
+            m_iHaveReadIdx = Me.grdDetail.Columns(LS(196528)).Index
         End If
 
         Dim arrCols() As String, k As Integer
@@ -487,7 +487,12 @@ quit:
             If grdDetail.CurrentCell.ReadOnly Then Exit Sub
             Dim popTextbox As TextBox = DirectCast(e.Control, TextBox)
             Dim popPanel As Panel = popTextbox.Parent
+            Dim oldCtls(popPanel.Controls.Count - 1) As Control
+            popPanel.Controls.CopyTo(oldCtls, 0)
             popPanel.Controls.Clear()
+            For Each oldCtl As Control In oldCtls
+                If oldCtl IsNot popTextbox Then oldCtl.Dispose()
+            Next
 
             ' The editor panel is rebuilt as a pop button filling the cell, with the original text
             ' box kept read-only behind it. The Popup handler added here is removed in
@@ -631,7 +636,7 @@ quit:
 
         Dim rid As String, cid As String
         If style = CESEnum_PicOrLink.ELink Then
-            Dim idx As Integer = PubFunc.ItemExistsIndex(CStr(e.ColumnIndex + 1), m_sLinkCols, ",")
+            Dim idx As Integer = PubFunc.ItemExistsIndex(CStr(grdDetail.RealColumnIndex(e.ColumnIndex)), m_sLinkCols, ",")
             If m_arrLinkNos IsNot Nothing AndAlso idx <> -1 Then
                 rid = grdDetail.Text(e.RowIndex, LS(196890))
                 cid = grdDetail.RealColumnIndex(e.ColumnIndex)
@@ -709,7 +714,7 @@ quit:
         If m_iHaveReadIdx <> -1 Then
             haveReadStr = Convert.ToString(dataGrid.Rows(e.RowIndex).Cells(m_iHaveReadIdx).Value)
             If haveReadStr = LS(197066) Then
-                Dim _brush As New SolidBrush(System.Drawing.Color.Blue)
+                Using _brush As New SolidBrush(System.Drawing.Color.Blue)
 
                 e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 e.Graphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
@@ -717,6 +722,7 @@ quit:
                 ' The 6x6 dot is centred on the row. With a height of 23 its top is Top + 11.5 - 3
                 ' = Top + 8.5, which becomes a whole pixel when the Point is built.
                 e.Graphics.FillEllipse(_brush, New Rectangle(New Point(e.RowBounds.Left + 12, e.RowBounds.Top + e.RowBounds.Height / 2 - 3), New Size(6, 6)))
+                End Using
                 Return
             End If
         End If
