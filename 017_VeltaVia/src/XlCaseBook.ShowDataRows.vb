@@ -133,6 +133,7 @@ Partial Friend Class XlCaseBook
 					If Not wasInTrans Then
 						If isNeedInsert Then m_oDbaLocal.BeginTrans()
 					End If
+					Try
 					' Counts how often each non-empty picture or link value occurs. A value
 					' used by 3 records gets 2 extra copies, so each record has its own.
 					Dim dict As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
@@ -170,11 +171,13 @@ Partial Friend Class XlCaseBook
 						End If
 						newVals(i, j - 1) = value
 					Next
+					Finally
 					If Not wasInTrans Then
 						If isNeedInsert Then
 							m_oDbaLocal.CommitTrans()
 						End If
 					End If
+					End Try
 
 				End If
 
@@ -230,12 +233,14 @@ Partial Friend Class XlCaseBook
 			' Copies are made only when exactly one row holds this value. With zero rows or
 			' several rows, nothing is inserted.
 			If cam.fieldsInt(0) = 1 Then
-				sql = $"insert into {m_sCamName}{camSql}(Ch{m_sKk}_c{f.fldId}img,Ch{m_sKk}_c{f.fldId}no)Select Ch{m_sKk}_c{f.fldId}img,Ch{m_sKk}_c{f.fldId}no From {m_sCamName}{camSql} Where Ch{m_sKk}_c{f.fldId}no='{safeNo}'"
-				' Each insert copies that one row, so num=2 leaves 3 rows.
+				Dim sel As String = $"Select Ch{m_sKk}_c{f.fldId}img,Ch{m_sKk}_c{f.fldId}no From {m_sCamName}{camSql} Where Ch{m_sKk}_c{f.fldId}no='{safeNo}'"
+				sql = ""
+				' One insert copies that one row num times, so num=2 leaves 3 rows.
 				While num > 0
-					m_oDbaLocal.ExecSql(sql)
+					sql += If(sql = "", "", " Union All ") + sel
 					num -= 1
 				End While
+				If sql <> "" Then m_oDbaLocal.ExecSql($"insert into {m_sCamName}{camSql}(Ch{m_sKk}_c{f.fldId}img,Ch{m_sKk}_c{f.fldId}no)" + sql)
 			End If
 		End Using
 	End Sub
