@@ -212,7 +212,7 @@ Partial Friend Class XlCaseBook
             orderbyStr = "floor(fldRn)"
         Else
             If getRn Then
-                fldList = "fldCn,fldRn," & fldList
+                fldList = "fldRn,fldCn," & fldList
             End If
             orderbyStr = "fldRn,fldCn"
         End If
