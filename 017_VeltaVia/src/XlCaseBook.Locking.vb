@@ -57,7 +57,7 @@ Partial Class XlCaseBook
             n = m_oXlTabs.Count
 
             For i = 1 To n
-                sTabN = sTabN & C_STR_LINK_OR & m_oXlTabs.Item(i).LocalName
+                sTabN = sTabN & C_STR_LINK_DOU & m_oXlTabs.Item(i).LocalName
             Next
             Me.F_delLocalTabBykk(sTabN)
 
@@ -239,6 +239,7 @@ Partial Class XlCaseBook
             xmlDoc.LoadXml(workSectionPromptStyle)
             conditionFormat = xmlDoc.DocumentElement
         End If
+        If conditionFormat Is Nothing Then Exit Sub
 
         ' condFormatXml receives the dataValidationFormat node and dataVtFormatXml receives the
         ' escapeCellFormat node with cfid 1. The names are crossed, so keep them in step with the
