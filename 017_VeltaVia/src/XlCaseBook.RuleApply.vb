@@ -101,9 +101,7 @@ Partial Friend Class XlCaseBook
             If oTmpTab.Style = CESEnum_TabStyle.simple Then
                 Call Xl_2_localDb_1(oTmpTab, "", False)
             Else
-                ' The test against tabs is a case-insensitive substring match, not an exact name
-                ' match.
-                If InStr(1, tabs, oTmpTab.LocalName, vbTextCompare) > 0 Then
+                If ItemExists(oTmpTab.LocalName, tabs) Then
                     bIfManualRng = False
                     If manualFill Then bIfManualRng = Rule_rngInDestTab_(manualFillRng, oTmpTab)
                     If Not Xl_2_localDb_nx(oTmpTab, "", bIfManualRng, manualFillRng, False, False) Then

@@ -49,7 +49,7 @@ Partial Friend Class XlCaseBook
             ' An edit is undone only when the new text differs from the value saved at the last
             ' change. For StdType 4, 5 and 9 it is undone only when the new text is non-empty.
             ' Linked read-only, hidden, fingerprint and barcode cells are always undone.
-            If sActV <> CStr(m_oActV) AndAlso ((Len(sActV) > 0 AndAlso (([of].StdType = 4 OrElse [of].StdType = 5 OrElse [of].StdType = 9) AndAlso [of].StdMia = False)) _
+            If StrComp(sActV, CStr(m_oActV), CompareMethod.Binary) <> 0 AndAlso ((Len(sActV) > 0 AndAlso (([of].StdType = 4 OrElse [of].StdType = 5 OrElse [of].StdType = 9) AndAlso [of].StdMia = False)) _
                 OrElse ([of].LinkType <> Enum_LinkType.NoLink AndAlso [of].CtlType = CESxlEnum_ctlType.eXlReadOnly) _
                 OrElse [of].CtlType = CESxlEnum_ctlType.eXlHidden _
                 OrElse (g_oHome.UseFingerPrint AndAlso ([of].InputFingerPrint OrElse [of].BaseType = CESEnum_BaseType.FingerPrint)) _
@@ -225,9 +225,9 @@ Partial Friend Class XlCaseBook
             End If
             '读取子表新增接口
             If Not m_oRuleInsDetails Is Nothing Then
-                ' Each call replaces the waiting list, so after a multi-cell paste only the
-                ' matches of the last field with a triggerRule remain.
-                m_oRuleInsDetailsWaiting = New cRuleInsDetails
+                ' Each call adds to the waiting list, so after a multi-cell paste the matches
+                ' of every field with a triggerRule remain.
+                If m_oRuleInsDetailsWaiting Is Nothing Then m_oRuleInsDetailsWaiting = New cRuleInsDetails
                 For Each oRuleInsDetail As cRuleInsDetail In m_oRuleInsDetails
                     If ItemExists(oRuleInsDetail.RuleId, [of].triggerRule) Then
                         m_oRuleInsDetailsWaiting.Add(oRuleInsDetail)
@@ -255,7 +255,7 @@ Partial Friend Class XlCaseBook
             '单表的绑定字段,由于绑定表只有一行，百分百有同步粘贴区，不需要重新创建绑定表
             If ot.Style = CESEnum_TabStyle.simple Then
                 Call Xl_2_localDb_1(ot, "", False)
-            ElseIf InStr(1, tabs, ot.LocalName, vbTextCompare) > 0 Then
+            ElseIf ItemExists(ot.LocalName, tabs) Then
                 Dim bInRuleRng As Boolean = False
                 If manualFill Then
                     ' This checks whether the pasted range falls inside this table, only for a
