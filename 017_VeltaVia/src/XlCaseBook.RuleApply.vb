@@ -437,7 +437,7 @@ L2:
                 iMaxRn = destTab.RecNum
                 ' An empty result deletes rows from startR to the end of the table. For example,
                 ' with 10 records and startR 4, 7 rows are deleted.
-                If startR < iMaxRn Then
+                If startR <= iMaxRn Then
                     ' Converts the table-relative position to a sheet row or column. For example,
                     ' a first row of 5 and startR 4 give 8.
                     j = startR + IIf(destTab.Style = CESEnum_TabStyle.byRow, destTab(1).Rng.r1, destTab(1).Rng.c1) - 1
