@@ -127,7 +127,7 @@ Partial Friend Class XlCaseBook
                 If m_oTmpProp.CheckValid Then
                     If m_oOperator.ValidTmpSave(changedFldIds) Then
                         If inBatchImport = True Then
-                            m_err.SetError(oEm.ErrDescription)
+                            m_err.SetError(ErrorControl.GetErrMsg(ResourceControl.LoadResString(ESMSG.MSG_TmpValidateFalse), changedFldIds))
                             Exit Try
                         Else
                             Me.EchoMsgInExcel(ErrorControl.GetErrMsg(ResourceControl.LoadResString(ESMSG.MSG_TmpValidateFalse), changedFldIds), Windows.Forms.MessageBoxIcon.Exclamation)
@@ -296,7 +296,7 @@ Partial Friend Class XlCaseBook
         Try
             'rstype = 1  图片 2 附件
             Dim cParams As New CLDBCommon.cESParams
-            Dim sSql As String = ESMSG.gc_DelExistPicSqlTemplate
+            Dim sSql As String = ResourceControl.LoadResString(ESMSG.gc_DelExistPicSqlTemplate)
             Dim picPath() As String
             picPath = notExistPics.Split(","c)
 
