@@ -195,6 +195,7 @@ Partial Friend Class XlCaseBook
                 End If
 
                 s &= " where kk=? and rowid=?"
+                paramsPic.Clear()
                 paramsPic.SetText(0, "name", picName, False, False, Nothing)
                 paramsPic.SetInt(1, "w", iW, False, Nothing)
                 paramsPic.SetInt(2, "h", iH, False, Nothing)

@@ -190,11 +190,13 @@ ContinueFor:
                                         sSQL &= ESSQL60174 & iR & ESSQL60175 & iC
                                     End If
                                     sSQL &= ESSQL60176
+                                    objStd2param.Clear()
                                     objStd2param.SetText(0, ESSQL60178, sBarcodeText)
                                     objStd2param.SetInt(1, ESSQL60179, iYse)
                                     objStd2param.SetInt(2, ESSQL60180, iXva)
                                     objStd2param.SetText(3, ESSQL60181, m_sKk)
                                     objStd2param.SetText(4, ESSQL60182, sRTFIdIndex)
+                                    m_oDbaLocal.ExecSql(sSQL, objStd2param)
                                 End If
                             End If
                         End If
@@ -202,7 +204,6 @@ ContinueFor:
 ContinueDo:
                     rs.MoveNext()
                 Loop
-                m_oDbaLocal.ExecSql(sSQL, objStd2param)
             End If
         End Using
         ' These statements run even when no cached rows were found.
