@@ -163,13 +163,14 @@ Partial Friend Class XlCaseBook
         ' triggered here, and only when the value really changed.
         If m_oTmpProp.DisableExlEventWhenGetFinger Then
             If bEnableEvent Then EnableEvent()
+            bEnableEvent = False
 
             If sOldValue <> sValue Then
                 dicTrigTabs = New Dictionary(Of String, String)
                 sTrigTabs = String.Empty
                 dicTrigFlds = New Dictionary(Of String, String)
                 sTrigFlds = ""
-                GetTriggerObjs(tab.LocalName, fld, dicTrigTabs, sTrigTabs, dicTrigFlds, sTrigFlds, "")
+                GetTriggerObjs(fld.Parent.LocalName, fld, dicTrigTabs, sTrigTabs, dicTrigFlds, sTrigFlds, "")
                 CreTriggerObjs(dicTrigTabs, sTrigTabs, dicTrigFlds, sTrigFlds, True, ActiveRng)
                 m_oActV = sValue
             End If
@@ -178,6 +179,8 @@ Partial Friend Class XlCaseBook
         Exit Sub
 
 ErrHandler:
+        m_bOnGetFingerPrintValue = False
+        If bEnableEvent Then EnableEvent()
         EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, "根据指纹提取值", True)
     End Sub
 
