@@ -149,7 +149,7 @@ Partial Friend Class XlCaseBook
         End If
         Dim RcTab As XlTable = Nothing
         ' Triggers, the file watch and FileChange run only for cells of a free-style table.
-        If Not CheckCellInFld(fCaseFld.sheetId, row, col, row, col, fCaseFld, CESEnum_TabStyle.CESFreeTab, RcTab) Then Exit Sub
+        If Not CheckCellInFld(fCaseFld.sheetId, row, col, row, col, fCaseFld, CESEnum_TabStyle.CESFreeTab, RcTab) Then GoTo EchoOff
         GetTriggerObjs(RcTab.LocalName, fCaseFld, dictBrcdVals, brcdMetaBuf, dictVals, attsBuf, "")
         CreTriggerObjs(dictBrcdVals, brcdMetaBuf, dictVals, attsBuf, True, triggers, True)
         AddFileWatch(fCaseFld, path)

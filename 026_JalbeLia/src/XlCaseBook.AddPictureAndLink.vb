@@ -107,7 +107,7 @@ Partial Friend Class XlCaseBook
             m_oOperator.GetPicDim(sh, r, c, nShapLeft, nShapTop)
             If barcodeAtFillId = "" Then
                 oPars = New cESParams()
-                oPars.SetText(0, "@FldId", m_sKk)
+                oPars.SetText(0, "@AddWordID", m_sKk)
                 oPars.SetText(1, "@BarcodeAtFillId", "")
                 oPars.SetInt(2, "@IsCodeFill", 0)
                 oPars.SetText(3, "@PicName", sPicName)
@@ -115,11 +115,11 @@ Partial Friend Class XlCaseBook
                 oPars.SetText(4, "@FormatTitle", Mid(path, InStrRev(path, "\", -1, vbTextCompare)))
                 oPars.SetText(5, "@FullPath", path)
                 oPars.SetInt(6, "@FldId", fld1.fldId)
-                oPars.SetInt(7, "@RowId", sh)
-                oPars.SetInt(8, "@ColId", r)
-                oPars.SetInt(9, "@MRowId", c)
-                oPars.SetInt(10, "@MColId", nShapLeft)
-                oPars.SetInt(11, "@MSort", nShapTop)
+                oPars.SetInt(7, "@SheetId", sh)
+                oPars.SetInt(8, "@RowId", r)
+                oPars.SetInt(9, "@ColId", c)
+                oPars.SetInt(10, "@MRowId", nShapLeft)
+                oPars.SetInt(11, "@MColId", nShapTop)
                 m_oDbaLocal.InsertTable("TblPicWH", oPars, Nothing, Nothing)
             Else '如果二维码地址或条形码地址为空时，新增二维码条形码切图数据
                 'RowId  = 0 ,行号默认0
@@ -160,7 +160,7 @@ Partial Friend Class XlCaseBook
         ch = Nothing
         ' Trigger objects are built from the table that holds the field.
         If Not CheckCellInFld(fld1.sheetId, r, c, r, c, fld1, CESEnum_TabStyle.simple, ch, Nothing, Nothing, Nothing) Then
-            Exit Sub
+            GoTo errHExit
         End If
         '获取绑定Id的单元格对象集合（当触发滑动时，需要把相应的Trigger相关的所有都创建上。
         Call GetTriggerObjs(ch.LocalName, fld1, dicParam, key2, dicParam2, triggerAtFillId, "")
