@@ -132,7 +132,7 @@ Partial Friend Class XlCaseBook
                 m_oDbaLocal.InsertTable("Biz_ILink", oP2, Nothing, Nothing, Nothing)
             Else
                 '这个单元格已经添加过了
-                sCmd = "Update Biz_ILink Set relKey=?, relId=?, dispName=?, locationTask=? Where CaseBookId=? And fldId=? And row=? And col=? And relId=?"
+                sCmd = "Update Biz_ILink Set relKey=?, path=?, relId=?, fldId=?, sheetId=?, row=?, col=?, dispName=?, fileId=? Where CaseBookId=? And relKey=?"
                 oP3 = New cESParams()
                 oP3.SetText(0, "relKey", sFileID, False, False, Nothing)
                 oP3.SetText(1, "path", path, False, False, Nothing)
@@ -265,13 +265,11 @@ ErrHandler:
             oPicCons = New cESParams()
             sSQL = "Insert Into Biz_XCasePic(CaseBookId, picid, picData, sheetId, sortId) Values(?,?,?,?,?)"
             For i = 0 To lPicCount - 1
-                oPicCons.SetInt(0, "row", CInt(oPicInfo(2, i)), False, Nothing)
-                oPicCons.SetInt(1, "col", CInt(oPicInfo(3, i)), False, Nothing)
-                oPicCons.SetText(2, "CaseBookId", m_sKk, False, False, Nothing)
-                oPicCons.SetInt(3, "picid", CInt(oPicInfo(0, i)), False, Nothing)
-                oPicCons.SetText(4, "picData", CStr(oPicInfo(1, i)), False, False, Nothing)
-                oPicCons.SetInt(5, "row2", CInt(oPicInfo(2, i)), False, Nothing)
-                oPicCons.SetInt(6, "col2", CInt(oPicInfo(3, i)), False, Nothing)
+                oPicCons.SetText(0, "CaseBookId", m_sKk, False, False, Nothing)
+                oPicCons.SetInt(1, "picid", CInt(oPicInfo(0, i)), False, Nothing)
+                oPicCons.SetText(2, "picData", CStr(oPicInfo(1, i)), False, False, Nothing)
+                oPicCons.SetInt(3, "row2", CInt(oPicInfo(2, i)), False, Nothing)
+                oPicCons.SetInt(4, "col2", CInt(oPicInfo(3, i)), False, Nothing)
             Next
             m_oDbaLocal.ExecSql(sSQL, oPicCons, Nothing, False, Nothing)
 
@@ -288,6 +286,7 @@ ErrHandler:
             End Using
 
             ' Keeps only pictures that are also listed in Biz_CasePic for this case book.
+            oP.SetText(1, "CaseBookId2", m_sKk, False, False, Nothing)
             m_oDbaLocal.ExecSql("Delete From Biz_XCasePic Where CaseBookId=? And Not (picid In(Select picid From Biz_CasePic Where CaseBookId=?))", oP, Nothing, False, Nothing)
             ' Negative picture ids become positive, so -7 turns into 7.
             m_oDbaLocal.ExecSql("Update Biz_XCasePic Set picId=-picId Where picId<0", oP, Nothing, False, Nothing)
