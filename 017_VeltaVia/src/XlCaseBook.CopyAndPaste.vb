@@ -110,11 +110,11 @@ Partial Friend Class XlCaseBook
                         strSql = strSql & quotedStr & "" & Replace(m_sKk, "'", "''") & quotedStr & ","
                         strSql = strSql & quotedStr & "" & Replace(CStr(v), "'", "''") & quotedStr & ","
                         strSql = strSql & quotedStr & "" & Replace(sPath, "'", "''") & quotedStr & ","
-                        strSql = strSql & quotedStr & "" & f.fldId & quotedStr & ","
                         strSql = strSql & quotedStr & "" & Replace(sPathRef, "'", "''") & quotedStr & ","
+                        strSql = strSql & quotedStr & "" & f.fldId & quotedStr & ","
+                        strSql = strSql & quotedStr & "" & m_oOperator.ActiveSheetId & quotedStr & ","
                         strSql = strSql & quotedStr & "" & Replace(sExt, "'", "''") & quotedStr & ","
-                        strSql = strSql & quotedStr & "" & Replace(sName, "'", "''") & quotedStr & ","
-                        strSql = strSql & quotedStr & "" & m_oOperator.ActiveSheetId & quotedStr & ")"
+                        strSql = strSql & quotedStr & "" & Replace(sName, "'", "''") & quotedStr & ")"
                         m_oDbaLocal.ExecSql(strSql, Nothing, Nothing, False, Nothing)
                     End If
                 End If
