@@ -67,6 +67,7 @@ Partial Class XlCaseBook
 
         If bAsTemplate Then
             ProtectBook(0)
+            bAsTemplate = False
         End If
         ' Returns False here, after the outgoing copies were already made and protection was
         ' restored.
@@ -85,6 +86,9 @@ Partial Class XlCaseBook
 ' Both success and the error handler reach this point. Errors are ignored from here on.
 L0:
         On Error Resume Next
+        If bAsTemplate Then
+            ProtectBook(0)
+        End If
         ' Fields are reloaded and the file reopened only for a final save that produced a row id.
         If Not temporary And Not TmpProp.SaveFile And Len(hbRowId) > 0 Then
             ShowDataOnFlds(hbRowId, False, True)
@@ -205,8 +209,8 @@ L1:
         '保存文件到公共目录的外发处理
         Dim sMailFileName As String = ""
 
-        Dim iInx As Integer = InStr(sCaseFileName, ".")
-        Dim sExFileName As String = Mid(sCaseFileName, iInx)
+        Dim iInx As Integer = InStr(Path.GetFileName(sCaseFileName), ".")
+        Dim sExFileName As String = Mid(Path.GetFileName(sCaseFileName), iInx)
 
         For i = 0 To m_oRuleMail.Count - 1
             rule = m_oRuleMail.Item(i)
