@@ -138,9 +138,9 @@ Friend Module CaseBookGaps
     Friend Const a_V As String = "v"
 End Module
 
-''' <summary>The paper's display format (XlCaseBook.ExpandTable's message of a paper whose size differs).</summary>
+''' <summary>The paper's display format for String.Format (XlCaseBook.ExpandTable's message of a paper whose size differs).</summary>
 Friend NotInheritable Class ConstInf
-    Friend Const gcDISPLAYFORMAT1 As String = "0.00"
+    Friend Const gcDISPLAYFORMAT1 As String = "{0:0.00}"
 End Class
 
 ''' <summary>The sheet nodes of the print properties (each with its PROPERTY nodes).</summary>

@@ -62,8 +62,8 @@ Partial Friend Class XlCaseBook
                     ' Sizes are shown divided by 100, so a stored width of 21000 appears as 210.
                     Call EchoMsgInExcel(ErrorControl.GetErrMsg(ResourceControl.LoadResString(28623),
                         New Object() {strPropVal,
-                            String.Format(CStr(CDbl(strW) / 100), ConstInf.gcDISPLAYFORMAT1) & gc18Spaces & "," & String.Format(CStr(CDbl(strH) / 100), ConstInf.gcDISPLAYFORMAT1),
-                            String.Format(CStr(gaPaperSize(axct - 1).x / 100), ConstInf.gcDISPLAYFORMAT1) & gc18Spaces & "," & String.Format(CStr(gaPaperSize(axct - 1).y / 100), ConstInf.gcDISPLAYFORMAT1)}),
+                            String.Format(ConstInf.gcDISPLAYFORMAT1, CDbl(strW) / 100) & gc18Spaces & "," & String.Format(ConstInf.gcDISPLAYFORMAT1, CDbl(strH) / 100),
+                            String.Format(ConstInf.gcDISPLAYFORMAT1, gaPaperSize(axct - 1).x / 100) & gc18Spaces & "," & String.Format(ConstInf.gcDISPLAYFORMAT1, gaPaperSize(axct - 1).y / 100)}),
                         MessageBoxIcon.Exclamation)
                     ' The first conflicting size returns False at once, so later printer nodes are
                     ' neither checked nor added.
@@ -140,7 +140,7 @@ Partial Friend Class XlCaseBook
             End If
             ' The start never falls at or before begOri; e.g. insertBase 5 gives 4, and with
             ' begOri 6 it becomes 7.
-            If begOri > beginIndex Then
+            If begOri >= beginIndex Then
                 beginIndex = begOri + 1
             End If
 
@@ -244,7 +244,7 @@ Partial Friend Class XlCaseBook
 
             Rtn = True
             ' The start actually used is written back to insertBase, so passing it in again gives
-            ' insertBase - 1, raised to begOri + 1 when lower.
+            ' insertBase - 1, raised to begOri + 1 when not above begOri.
             insertBase = beginIndex
         Catch ex As Exception
             ' Any failure returns False, but attributes changed before the failure stay changed.
