@@ -61,7 +61,7 @@ Partial Friend Class XlCaseBook
             insertRowNum = Math.Abs(insertRowNum)
 
             '除垂直方向resizeCell的其它cell区域,删除行后该元素所在行在删除行内了，则删除元素
-            otps = oCsNode.SelectNodes("//cs[@" & insertAt & "_Type != 'v'][@" & insertAt & " >= " & lOldR2 & "][@" & insertAt & " <= " & lOldR2 + insertRowNum & "]")
+            otps = oCsNode.SelectNodes("//cs[@" & insertAt & "_Type != 'v'][@" & insertAt & " > " & lOldR2 & "][@" & insertAt & " <= " & lOldR2 + insertRowNum & "]")
             If otps.Count > 0 Then
                 For Each tmp In otps
                     ' RemoveChild requires each matched cs to be a direct child of oCsNode.
