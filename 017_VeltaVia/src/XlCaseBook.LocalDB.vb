@@ -197,6 +197,7 @@ Partial Friend Class XlCaseBook
                             t_sSql = Replace(t_sSql, "$fields", t_sSenFld, , , CompareMethod.Text)
                             t_sSql = Replace(t_sSql, ESConst.NewSignString.ESKey, Replace(m_sKk, "'", "''"), , , CompareMethod.Text)
                             t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "0" & ESConst.NewSignString.ESValue, Replace(CStr(t_sSenVls(iSen)), "'", "''"), , , CompareMethod.Text)
+                            t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "1" & ESConst.NewSignString.ESValue, CStr(iSen + 1), , , CompareMethod.Text)
                             t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "2" & ESConst.NewSignString.ESValue, CStr(IIf(t_bIsSplit, "0", "0#1")), , , CompareMethod.Text)
                             m_oDbaLocal.ExecSql(t_sSql)
                         Next
@@ -211,8 +212,8 @@ Partial Friend Class XlCaseBook
                                 t_sSql = Replace(t_sSql, "$fields", t_sSenFld, , , CompareMethod.Text)
                                 t_sSql = Replace(t_sSql, ESConst.NewSignString.ESKey, Replace(m_sKk, "'", "''"), , , CompareMethod.Text)
                                 t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "0" & ESConst.NewSignString.ESValue, Replace(CStr(t_sSenVls(iSen)), "'", "''"), , , CompareMethod.Text)
-                                t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "1" & ESConst.NewSignString.ESValue, CStr(CInt((iSen - 1) / iCol) + 1), , , CompareMethod.Text)
-                                t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "2" & ESConst.NewSignString.ESValue, CStr(iSen Mod iRow + 1), , , CompareMethod.Text)
+                                t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "1" & ESConst.NewSignString.ESValue, CStr(iSen \ iCol + 1), , , CompareMethod.Text)
+                                t_sSql = Replace(t_sSql, ESConst.NewSignString.ESValue & "2" & ESConst.NewSignString.ESValue, CStr(iSen Mod iCol + 1), , , CompareMethod.Text)
                                 m_oDbaLocal.ExecSql(t_sSql)
                             Next
                         End If
