@@ -175,7 +175,7 @@ Partial Friend Class XlCaseBook
                     If .Rng.c2 > maxC2 Then maxC2 = .Rng.c2
                     AppItemToList(.LocalName, lists)
                     If changedStatus Then
-                        m_oOperator.SetLink_(.sheetId, .Rng.r1, .Rng.r2, .Rng.c1, .Rng.c2, True, t.Style = CESEnum_TabStyle.simple)
+                        m_oOperator.SetLink_(.sheetId, .Rng.r1, .Rng.c1, .Rng.r2, .Rng.c2, True, t.Style = CESEnum_TabStyle.simple)
                     End If
                 End With
             Next
