@@ -235,7 +235,7 @@ Partial Friend Class XlCaseBook
                         If v <> "" Then
                             s = "INSERT INTO " & CStr(IIf(f.FldSpecial, cstrCstTabCurSpecialPic, IIf(f.BaseType = CESEnum_BaseType.stdFile, cstrCstTabCurFlsPic, cstrCstTabCurDbPic))) &
                            " (SheetID, ScopeID, FieldID, or1, oc1, Path, hPic) values (" & t.SheetId & " , " & cstrQuote & m_sKk & cstrQuote & "  ," & f.fldId & "," _
-                           & f.SheetId & "," & r1 & "," & c1 & "," & QuoteSqlText_(v) & "," & QuoteSqlText_(v) & ")"
+                           & r1 & "," & c1 & "," & QuoteSqlText_(v) & "," & QuoteSqlText_(v) & ")"
                             m_oDbaLocal.ExecSql(s)
                         End If
                     End If
@@ -281,7 +281,7 @@ Partial Friend Class XlCaseBook
         rstRecord = m_oDbaLocal.ExecQuery(S, ParamsRst)
 
         Dim rstTmp As IESRecordset
-        S = "SELECT F.FieldID,F.SheetID,F.or1,F.oc1,L.or1,L.oc1,T.SheetName,L.SheetID"
+        S = "SELECT F.FieldID,F.SheetID,F.or1,F.oc1,L.or1,L.oc1,T.SheetName,L.SheetID,F.V"
         S &= " from " & cstrTmpStruLkFld & " F "
         S &= " JOIN " & cstrTmpStruLkTab & " T on F.FieldID=T.FieldID and T.SheetID=F.SheetID and F.or1=T.or1 and F.oc1=T.oc1 and T.scopeid=" & cstrQuote & m_sKk & cstrQuote & " and T.D_Flag=1  and T.V=" & CInt(cstCurrTmp)
         S &= " JOIN " & cstrTabStruFld & " AF on F.FieldID = AF.FieldID and AF.D_Flag = 1 and AF.V = " & CInt(cstCurrTmp)
@@ -299,6 +299,7 @@ Partial Friend Class XlCaseBook
         S &= " and IsNumeric(L.or1) and IsNumeric(L.oc1) "
         ' Farthest matches sort first, and only the first returned row is used.
         S &= " order by abs(cint(L.or1) - cint(F.or1)) desc,abs(cint(L.oc1) - cint(F.oc1)) desc"
+        Using rstRecord
         While Not rstRecord.eof
             ' Fresh parameters for each row, so no binding carries over.
             ParamsRst = New cESParams
@@ -319,6 +320,7 @@ Partial Friend Class XlCaseBook
             End Using
             rstRecord.MoveNext()
         End While
+        End Using
     End Sub
 
     Private Const cstBase64Desc As String = "Base64Code"
