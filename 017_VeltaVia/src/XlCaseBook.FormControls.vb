@@ -181,13 +181,12 @@ Partial Friend Class XlCaseBook
                         For iFld = 1 To tabObj.FieldNum
                             rng = tabObj(iFld).Rng
                             If rcFlag = CESEnum_TabStyle.byRow Then
-                                ' Raises 28620 when a field's span covers the first or last
-                                ' deleted row.
-                                If (rng.r1 <= base2 And rng.r2 >= base2) Or (rng.r1 <= num And rng.r2 >= num) Then
+                                ' Raises 28620 when a field's span overlaps any deleted row.
+                                If rng.r1 <= num And rng.r2 >= base2 Then
                                     ErrorControl.RaiseError(28620, "", tabObj.TabName)
                                 End If
                             Else
-                                If (rng.c1 <= base2 And rng.c2 >= base2) Or (rng.c1 <= num And rng.c2 >= num) Then
+                                If rng.c1 <= num And rng.c2 >= base2 Then
                                     ErrorControl.RaiseError(28621, "", tabObj.TabName)
                                 End If
                             End If
