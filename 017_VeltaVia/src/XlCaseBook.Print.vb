@@ -60,7 +60,10 @@ Partial Class XlCaseBook
                             ' e.g. bounds (1,1,2,2) and (4,4,4,4) give "1,1;2,2|4,4;4,4".
                             sAdd = ""
                             For i As Int32 = 0 To sArr.Length - 1
-                                XlFunc.RngBound(sArr(i), r1, c1, r2, c2)
+                                If Not XlFunc.RngBound(sArr(i), r1, c1, r2, c2) Then
+                                    oRepInfo.RemoveChild(oAGV)
+                                    Err.Raise(-1, , ErrorControl.GetErrMsg(ResourceControl.LoadResString("18203", ""), sArr(i)))
+                                End If
                                 If i = 0 Then
                                     .SetAttribute("r1", r1)
                                     .SetAttribute("c1", c1)
@@ -110,16 +113,16 @@ Partial Class XlCaseBook
         ' whole.
         If sStartCellAdd <> "" Then
             tpShIdxs = "SHEET[@tpshidx=""" & sStartCellAdd & """]"
-            oNodeList = tpRoot.SelectNodes("SHEET[not(" & tpShIdxs)
+            oNodeList = tpRoot.SelectNodes("SHEET[not(@tpshidx=""" & sStartCellAdd & """)]")
             For Each oNode In oNodeList
                 oNode.ParentNode.RemoveChild(oNode)
             Next
             tpShIdxs = "SHEET[not(@tpshidx=""" & sStartCellAdd & """)]"
-            oNodeList = tpRoot.SelectNodes("SHEET[not(" & tpShIdxs)
+            oNodeList = tpRoot.SelectNodes(tpShIdxs)
             For Each oNode In oNodeList
                 oNode.ParentNode.RemoveChild(oNode)
             Next
-            oNodeList = tpRoot.SelectNodes("SHEET[" & tpShIdxs)
+            oNodeList = tpRoot.SelectNodes(tpShIdxs)
             For Each oNode In oNodeList
                 oNode.ParentNode.RemoveChild(oNode)
             Next
@@ -132,7 +135,7 @@ Partial Class XlCaseBook
     ''' unchanged.
     ''' </summary>
     Private Function GetData(ByRef dataSpec As String, ByRef tsNl As Xml.XmlNodeList) As Boolean
-        GetData = True
+        GetData = False
         Dim tbIdx As Int32
         Dim ts As CESEnum_TabStyle
         Dim oRfXml As Xml.XmlElement = Nothing
@@ -254,6 +257,7 @@ ErrHand:
     ''' nothing.
     ''' </summary>
     Friend Sub GetFingerTemplate()
+        Dim bEnabledEvents As Boolean
         On Error GoTo ErrHand
         With Me.m_oActF
             Dim sVal As String = ""
@@ -273,7 +277,6 @@ ErrHand:
             End If
             oFP = Nothing
             If sVal = "" Then Exit Sub
-            Dim bEnabledEvents As Boolean
             ' Events may be switched off so the cell write does not fire the sheet's change
             ' handlers; DisableEvent's result tells whether they were on and must be turned back
             ' on.
@@ -300,6 +303,8 @@ ErrHand:
         End With
         Exit Sub
 ErrHand:
+        m_bOnGetFingerPrintValue = False
+        If bEnabledEvents Then EnableEvent()
         ErrorControl.EchoError(Err.Number, Err.Description, "获取指纹模板错误", True, 0)
     End Sub
 
@@ -347,6 +352,8 @@ ErrHand:
                 Else
                     hMeta = 0
                 End If
+            Else
+                hMeta = 0
             End If
             oShp.SetAttribute("atobjid", hMeta)
         Next
