@@ -487,7 +487,7 @@ Partial Friend Class XlCaseBook
                 End If
                 ' The stored path is replaced by the value picToLocal returns for the PID, with
                 ' the second argument chosen by the table name.
-                sPath = gModule.g_oEMnew.picToLocal(sPid, CInt(IIf(sTName = "ES_DMS_LNK", 2, 1)))
+                sPath = gModule.g_oEMnew.picToLocal(sPid, CInt(IIf(sTName = "ESP_DMS_BLOB", 2, 1)))
                 sSql.Clear()
                 sSql.SetText(0, "Path", sPath)
                 sSql.SetText(1, "PID", sPid)
@@ -496,14 +496,14 @@ Partial Friend Class XlCaseBook
             Loop
             sSql.Clear()
             ' The KK parameter is bound again because the loop reused sSql for Path and PID.
-            ' Without this, the delete would bind the last row's values.
+            ' Without this, the update and the delete would bind the last row's values.
             sSql.SetText(0, "KK", m_sKk)
-            Me.m_oDbaLocal.ExecSql("delete from " & sTName & " where t_Name='CES_KK' and Ref=:KK", sSql, Nothing, False, Nothing)
             vSql.Clear()
             vSql.SetText(0, "REF", newKK)
-            ' sSql still holds the old-key binding from the delete when it is passed here, and
+            ' sSql holds the old-key binding when it is passed here, and
             ' vSql carries the new REF.
             m_oDbaLocal.UpdateTable(sTName, vSql, sSql, Nothing, Nothing, Nothing)
+            Me.m_oDbaLocal.ExecSql("delete from " & sTName & " where t_Name='CES_KK' and Ref=:KK", sSql, Nothing, False, Nothing)
         Next
     End Sub
     Property VInDb As Dictionary(Of String, Object)
