@@ -120,7 +120,7 @@ Public Structure dataGridHeader
                 Case "canWatchWfProc" : If bHead = True Then canWatchWfProc = i
                     isHidden = True
 
-                Case "canPrintDeal"
+                Case "canPrintDeal" : If bHead = True Then canPrintDeal = i
                     isHidden = True
 
                 Case "canPrintRead" : If bHead = True Then canPrintRead = i
