@@ -362,12 +362,11 @@ L1:
 
         If sNewNode <> "" Then
             ' A child's key is its parent's key followed by its text, which SetValSet and
-            ' UpdChildKey depend on. Only the selected node's direct children are checked for the
-            ' same key.
+            ' UpdChildKey depend on. The whole tree is checked for the same key.
             sNewNodeKey = oSelectedNode.Name & sNewNode
             sParentKey = oSelectedNode.Name
 
-            If (oSelectedNode.Nodes.Item(sNewNodeKey) Is Nothing) = False Then
+            If (Me.tvValues.GetNode(sNewNodeKey) Is Nothing) = False Then
                 ErrorControl.EchoMsg(ResourceControl.LoadResString(ESStd.cs添加子节点失败.LoadEsError))
                 Exit Sub
             End If
@@ -516,7 +515,7 @@ L1:
 L2:
         sOldKey = Mid(oNode.Name, 1, Len(oNode.Name) - Len(oNode.Text))
         ' CompareMethod.Text makes the prefix match case-insensitive.
-        oNode.Name = Replace(oNode.Name, sOldKey, sNewFKey, 1, -1, CompareMethod.Text)
+        oNode.Name = Replace(oNode.Name, sOldKey, sNewFKey, 1, 1, CompareMethod.Text)
 
         Call UpdChildKey(oNode, i)
     End Sub
