@@ -54,7 +54,7 @@ Public Class frmDat_SaveFilter
 
         '将类中数据赋值(添加成Filter包名)
         With m_oDataFilter
-            .FilterName = txtName.Text
+            .FilterName = Trim(txtName.Text)
             .FilterDesc = txtDesc.Text
             .DataType = CInt(cboType.ItemData)
         End With
