@@ -48,6 +48,8 @@ Friend Class frmDgn_FldDataFormat
         End If
 
         ' SaveDataFormat reads the new XML from m_oRf, so DataFormat has to be assigned first.
+        Dim sOldFormat As String = m_oRf.DataFormat
+        Dim bRestoreFormat As Boolean = True
         m_oRf.DataFormat = CreateFormatXml()
 
         m_oRepo.Connect(g_newConnState)
@@ -59,6 +61,7 @@ Friend Class frmDgn_FldDataFormat
         Me.Close()
         Exit Sub
 ErrHandler:
+        If bRestoreFormat Then m_oRf.DataFormat = sOldFormat
         Call ErrorControl.EchoError(Err.Number, Err.Description, "mnuFldSave_Click")
     End Sub
 
