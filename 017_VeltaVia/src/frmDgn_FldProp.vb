@@ -120,9 +120,10 @@ Friend Class frmDgn_FldProp
             End If
         End If
 
-        ' The checks depend on the comparison source. Library mode needs both representative lists
-        ' only when rboRep is chosen; template-table mode needs all three lists.
-        If OptFpTmpSource0.Checked Then
+        ' With fingerprint input on, the checks depend on the comparison source. Library mode needs
+        ' both representative lists only when rboRep is chosen; template-table mode needs all three
+        ' lists.
+        If chkInputFinger.Checked AndAlso OptFpTmpSource0.Checked Then
             '0833 模板库比对
             If rboRep.Checked Then
                 If cboRtfld.ItemData Is Nothing Then
@@ -143,7 +144,7 @@ Friend Class frmDgn_FldProp
                 End If
             End If
 
-        ElseIf OptFpTmpSource1.Checked Then
+        ElseIf chkInputFinger.Checked AndAlso OptFpTmpSource1.Checked Then
             '0843 模板表比对
             If CboFpTmpTable.ItemData Is Nothing Then
                 '//请选择被比对的模板所在表
@@ -201,7 +202,7 @@ Friend Class frmDgn_FldProp
             sOldTypeName = .Name
 
             '判断是否可以把字段改为带指纹标志，如果已经有了输入数据，那么提示并询问。
-            If (chkInputFinger.Checked Or cboDataType.ItemData = CESEnum_BaseType.Finger) And (.StdId > 0) Then
+            If (chkInputFinger.Checked Or m_oDDs.Item(cboDataType.Text).BaseType = CESEnum_BaseType.Finger) And (.StdId > 0) Then
                 '//将该字段改为可以输入指纹，将删除已有的指纹验证数据。如果要这样修改，则点“是” 
                 If MsgBox(ResourceControl.LoadResString(26674), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, ResourceControl.LoadResString(14)) = MsgBoxResult.Yes Then
                     '//将删除该字段的指纹数据
@@ -410,11 +411,11 @@ ErrHand:
 	End Sub
 	
     Private Sub InitCboDataType()
-        Dim bFound As Boolean = True, iDDcnt As Integer, iCurI As Integer, iFingerIdx As Integer
+        Dim bFound As Boolean = True, iDDcnt As Integer, iCurI As Integer, iFingerIdx As Integer = -1
         '将数据域集合显示在列表框中
         If m_oRt.InLinkServer Then
             '如果是外链表的表名行，只显示“表名”
-            cboDataType.AddItem(m_oRf.InnerType, "", True)
+            cboDataType.AddItem(m_oRf.InnerType, m_oRf.DataType, True)
             ' A linked-server table gets a single entry. It is selected and then disabled, because
             ' bFound is False.
             cboDataType.SelectedIndex = 0
@@ -443,7 +444,7 @@ ErrHand:
         If Not bFound Then
             '禁止修改字段数据类型 ，暂定为：禁用数据类型选择的组件
             cboDataType.Enabled = False
-        Else
+        ElseIf iFingerIdx >= 0 Then
             ' When the field's current type is not an identity type, the identity entry is taken
             ' out of the list so it cannot be chosen. When it is an identity type, the list is
             ' disabled instead, so the type cannot be changed away from it.
