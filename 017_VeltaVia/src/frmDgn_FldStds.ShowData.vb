@@ -182,8 +182,8 @@ Partial Friend Class frmDgn_FldStds
     End Sub
     Private Sub ShowFldBindsOfSignature(ByVal checkedFlds As String)
         ' Pads the list so every entry sits between quotes. The search below then looks for whole
-        ' quoted pairs, for example table 3 and field 7 become "3","7", so an id cannot match only
-        ' part of a longer id.
+        ' table and field id pairs, for example table 3 and field 7 become "3","7", so an id cannot
+        ' match only part of a longer id or straddle two pairs.
         Dim strCheckFlds As String = ","""",""" & checkedFlds & ""","""""
         For Each oTab As ESRtTable In m_oTabs
             tvSign.AddNode("OM_TABLE_ID" & oTab.Id, oTab.Name)
@@ -191,7 +191,7 @@ Partial Friend Class frmDgn_FldStds
                 ' Domain fields are never offered for signature binding.
                 If oFld.BaseType <> CESEnum_BaseType.BT_RtfDomain Then
                     If checkedFlds <> "" Then
-                        If InStr(strCheckFlds, """" & oTab.Id.ToString & """,""" & oFld.Id.ToString & """") >= 1 Then
+                        If HasSignBind(strCheckFlds, oTab.Id.ToString, oFld.Id.ToString) Then
                             tvSign.AddNode("SIGN_FLD" & oFld.Id, oFld.Name, "OM_TABLE_ID" & oTab.Id, , , , , True)
 
                             ' The field is already added as a checked node, so skip adding it
@@ -204,6 +204,15 @@ Partial Friend Class frmDgn_FldStds
             Next
         Next
     End Sub
+
+    Private Function HasSignBind(ByVal sFlds As String, ByVal sTabId As String, ByVal sFldId As String) As Boolean
+        ' The first item is the leading pad, so pairs start at index 1.
+        Dim aItems() As String = Split(sFlds, """,""")
+        For I As Integer = 1 To UBound(aItems) - 1 Step 2
+            If aItems(I) = sTabId AndAlso aItems(I + 1) = sFldId Then Return True
+        Next
+        Return False
+    End Function
 
     'v4.3 新增参数 checkDescendant 是否检查后代域 1 = 检查 0 = 不检查
     Private Sub SetDynamicRow(ByVal row As Integer, ByVal stdType As CESEnum_StdType,
