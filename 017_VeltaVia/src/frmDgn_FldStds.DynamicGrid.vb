@@ -174,6 +174,10 @@ Partial Class frmDgn_FldStds
             Dim pn As Panel
             pn = Me.m_oButSel.Parent
             pn.Controls.Remove(Me.m_oButSel)
+            RemoveHandler Me.m_oButSel.Popup, AddressOf Me.grdDynamic_popup
+            RemoveHandler Me.m_oButSel.popClear, AddressOf Me.grdDynamic_popClear
+            Me.m_oButSel.Dispose()
+            Me.m_oButSel = Nothing
             Me.m_oFld = Nothing
         End If
     End Sub
