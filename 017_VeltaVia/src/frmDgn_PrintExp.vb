@@ -74,7 +74,7 @@ Friend Class frmDgn_PrintExp
                 For j = 1 To aVarNameL.Count()
                     aVarNameN = aVarNameN & CStr(aVarNameL(j))
                 Next
-                If aChar = "]" Then
+                If aChar = "[" Then
                     Native2Ascii = Native2Ascii & aVarNameN
                 ElseIf m_hMapRev.ContainsKey(aVarNameN) Then
                     Native2Ascii = Native2Ascii & m_hMapRev(aVarNameN)(cstVarName)
@@ -105,6 +105,10 @@ Friend Class frmDgn_PrintExp
                 aVarNameL.Add(aChar)
             End If
         Next
+        ' The text after the last bound, with the closing parenthesis, is kept as it is.
+        For j = 1 To aVarNameL.Count()
+            Native2Ascii = Native2Ascii & CStr(aVarNameL(j))
+        Next
         If Len(Native2Ascii) > 1 Then
             Native2Ascii = Mid(Native2Ascii, 2, Len(Native2Ascii) - 2)
         End If
@@ -128,7 +132,7 @@ Friend Class frmDgn_PrintExp
                 For j = 1 To aVarNameL.Count()
                     aVarNameA = aVarNameA & CStr(aVarNameL(j))
                 Next
-                If aChar = "]" Then
+                If aChar = "[" Then
                     Ascii2Native = Ascii2Native & aVarNameA
                 ElseIf m_hMap.ContainsKey(aVarNameA) Then
                     Ascii2Native = Ascii2Native & m_hMap(aVarNameA)(cstLocalVarName)
@@ -158,6 +162,10 @@ Friend Class frmDgn_PrintExp
             Else
                 aVarNameL.Add(aChar)
             End If
+        Next
+        ' The text after the last bound, with the closing parenthesis, is kept as it is.
+        For j = 1 To aVarNameL.Count()
+            Ascii2Native = Ascii2Native & CStr(aVarNameL(j))
         Next
         If Len(Ascii2Native) > 1 Then
             Ascii2Native = Mid(Ascii2Native, 2, Len(Ascii2Native) - 2)
