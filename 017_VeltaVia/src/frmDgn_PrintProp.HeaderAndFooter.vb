@@ -12,6 +12,8 @@ Imports System.Windows.Forms
 Partial Friend Class frmDgn_PrintProp
     Inherits BaseDialogForm
 
+    Private m_iLoadedPaperNo As Integer?
+
     Public Function ShowAndReturn(ByVal rtId As String, ByVal sheetName As String, ByVal sheetNo As String, ByVal which As Integer, ByVal propRoot As XmlElement, ByVal sheetNode As XmlElement, ByRef pagerChanged As Boolean) As System.Windows.Forms.DialogResult
         m_sRtId = rtId
         m_sSheetName = sheetName
@@ -102,9 +104,9 @@ Partial Friend Class frmDgn_PrintProp
         Dim sPaperName As String = m_oThisPaperInfo.paperName
 
         If CesControl.ShowPrintPaper(sPaperName, iPaperType) Then
-            ' Compared before PaperNo is overwritten, against the paper picked before this click
-            ' rather than the one first loaded.
-            m_bPaperChanged = Not (m_oThisPaperInfo.PaperNo = iPaperType)
+            ' Compared against the paper first loaded, captured before PaperNo is first overwritten.
+            If Not m_iLoadedPaperNo.HasValue Then m_iLoadedPaperNo = m_oThisPaperInfo.PaperNo
+            m_bPaperChanged = Not (m_iLoadedPaperNo.Value = iPaperType)
             m_oThisPaperInfo.PaperNo = iPaperType
             m_oThisPaperInfo.paperName = sPaperName
             ' PaperNo is 1-based, so paper 9 reads gaPaperSize(8). Its y is the height and x is
