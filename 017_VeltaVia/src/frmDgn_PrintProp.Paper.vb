@@ -347,7 +347,7 @@ Err_:
     End Sub
 
     Private Sub GridVars_CellClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles GridVars.CellClick
-        If GridVars.RealColumnIndex(e.ColumnIndex) = 3 Then
+        If e.RowIndex >= 0 AndAlso GridVars.RealColumnIndex(e.ColumnIndex) = 3 Then
             GridVars.Rows.RemoveAt(e.RowIndex)
 
             ' Removing a row must never leave the grid without a blank row.
@@ -389,6 +389,10 @@ Err_:
             Dim Host As System.Windows.Forms.Panel = TryCast(m_oTxt.Parent, System.Windows.Forms.Panel)
             Host.Controls.Clear()
             Host.Dock = System.Windows.Forms.DockStyle.Fill
+            If m_oDisplay IsNot Nothing Then
+                RemoveHandler m_oDisplay.SelectedIndexChanged, AddressOf CboVar_SelectedIndexChanged
+                m_oDisplay.Dispose()
+            End If
             m_oDisplay = New System.Windows.Forms.DataGridViewComboBoxEditingControl
             Host.Controls.Add(m_oDisplay)
             m_oDisplay.DropDownStyle = ComboBoxStyle.DropDownList
@@ -419,7 +423,7 @@ Err_:
         End If
     End Sub
     ''' <summary>
-    ''' Matches on the item description, not its id. An empty value gives -1, meaning no selection.
+    ''' Matches on the item id, not its description. An empty value gives -1, meaning no selection.
     ''' </summary>
     Private Function GetCboIndex(ByVal exp As String) As Integer
         Dim i As Integer
@@ -428,7 +432,7 @@ Err_:
         End If
         ' Assumes m_arrList holds at least the six items added by GetCboList.
         For i = 0 To 5
-            If exp = CType(m_arrList(i), Object).Des Then
+            If exp = CStr(CType(m_arrList(i), Object).Id) Then
                 Return i
             End If
         Next i
