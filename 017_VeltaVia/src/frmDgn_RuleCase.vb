@@ -609,6 +609,7 @@ ErrorHandler:
         Dim sTaId As String
         Dim sTaIdDest As String
         Dim sTaNameDest As String
+        Dim sTaIdDestOld As String
         '
         sTaId = Me.m_sRtId
         sTaIdDest = ""
@@ -621,6 +622,7 @@ ErrorHandler:
             sTaNameDest = Me.m_oRuleNewCase.RtNameDest
         End If
         '
+        sTaIdDestOld = sTaIdDest
         If frm.ShowAndReturn(sTaId, sTaIdDest, sTaNameDest, Me.m_iRuleType) = Windows.Forms.DialogResult.OK Then
             If Me.m_iRuleType = Enum_RuleType.esRuleType_DeleteCase Then
                 Me.m_oRuleDelCase.RtIdDest = sTaIdDest
@@ -636,7 +638,7 @@ ErrorHandler:
             End If
             '
             '如果目的表发生了变化，则“条件”需要清除掉
-            If sTaId <> "" And sTaId <> sTaIdDest Then
+            If sTaIdDestOld <> "" And sTaIdDestOld <> sTaIdDest Then
                 If Me.m_iRuleType = Enum_RuleType.esRuleType_DeleteCase Then
                     Me.m_oRuleDelCase.FilterCond = ""
                 ElseIf Me.m_iRuleType = Enum_RuleType.esRuleType_NewCase Then
