@@ -219,8 +219,8 @@ ErrProc:
         ' 2.验证名称是否可用
         '   2.1 更新RuleName
         '   2.2 更新RuleId
-        _SaveAs()
         If ValidSetMan() = False Then Exit Sub
+        _SaveAs()
         ' DialogResult is OK only when _SaveAs stored the copy; ShowAndReturn then reports
         ' isSaveAs = True.
         If Me.DialogResult = System.Windows.Forms.DialogResult.OK Then
