@@ -173,8 +173,9 @@ Public Class frmDgn_RuleCaseBatch
                     Dim sMsg As String = ""
                     If m_bHasWf Then
                         ids = ModUiExpFunc.GetRuleProp_Tids(grd, names, sMsg)
-                        If Len(sMsg) > 0 Then
-                            ' Answering No cancels the remaining rules as well.
+                        If Len(sMsg) > 0 AndAlso ruleId = 0 Then
+                            ' Asked once, on the first rule: answering No cancels the batch before
+                            ' any rule is saved.
                             If MsgBox(sMsg, vbYesNo + vbDefaultButton2, ResourceControl.LoadResString(1010017)) = vbNo Then
                                 Exit Sub
                             End If

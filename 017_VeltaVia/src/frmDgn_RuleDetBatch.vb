@@ -198,10 +198,10 @@ Public Class frmDgn_RuleDetBatch
                 If m_bHasWf Then
                     sWfTaskIds = ModUiExpFunc.GetRuleProp_Tids(grd, sWfTaskNames, sMsg)
 
-                    If Len(sMsg) > 0 Then
+                    If Len(sMsg) > 0 AndAlso i = 0 Then
                         If MsgBox(sMsg, MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2, ResourceControl.LoadResString("MsgTitle")) = MsgBoxResult.No Then
                             tabs.SelectedTab = Me.TabPage2
-                            ' As above, rules already updated in this loop stay updated.
+                            ' The prompt is shown once, before any rule in this loop is updated.
                             Exit Sub
                         End If
                     End If

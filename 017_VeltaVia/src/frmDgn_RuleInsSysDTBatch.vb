@@ -155,9 +155,9 @@ Public Class frmDgn_RuleInsSysDTBatch
                     Dim strErr As String = ""
                     If m_bHasWf Then
                         strTaskIds = ModUiExpFunc.GetRuleProp_Tids(grd, strTaskNames, strErr)
-                        If Len(strErr) > 0 Then
-                            ' No stops before this rule is saved. Yes keeps whatever task ids were
-                            ' returned.
+                        If Len(strErr) > 0 AndAlso n = 0 Then
+                            ' Asked once, on the first rule: No stops before any rule is saved. Yes
+                            ' keeps whatever task ids were returned.
                             If MsgBox(strErr, MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, ResourceControl.LoadResString("3310158")) = MsgBoxResult.No Then
                                 Me.tabs.SelectedTab = Me.TabPage2
                                 Exit Sub

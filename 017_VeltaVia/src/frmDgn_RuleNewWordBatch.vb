@@ -153,9 +153,9 @@ Public Class frmDgn_RuleNewWordBatch
                     sMsg = ""
                     If m_bHasWf Then
                         sReturnTIds = GetRuleProp_Tids(grd, sReturnTNames, sMsg)
-                        If Len(sMsg) > 0 Then
-                            ' This question comes up for each rule in the loop. Answering No stops
-                            ' the batch, leaving earlier rules already saved.
+                        If Len(sMsg) > 0 AndAlso i = 0 Then
+                            ' This question comes up once, on the first rule. Answering No stops
+                            ' the batch before any rule is saved.
                             If MsgBox(sMsg, MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, LoadResString("10019", "")) = MsgBoxResult.No Then
                                 Exit Sub
                             End If
