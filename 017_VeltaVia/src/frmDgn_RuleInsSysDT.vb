@@ -124,10 +124,15 @@ Friend Class frmDgn_RuleInsSysDT
             Me.txtRuleName.Focus()
             Exit Sub
         End If
+        Dim bSaved As Boolean
         If m_bIsNew Then
-            m_oRepo.Add(m_oRule, Nothing)
+            bSaved = m_oRepo.Add(m_oRule, Nothing)
         Else
-            m_oRepo.Update(m_oRule, Nothing, "", "")
+            bSaved = m_oRepo.Update(m_oRule, Nothing, "", "")
+        End If
+        If Not bSaved Then
+            EchoError(m_oRepo.ErrNumber, m_oRepo.ErrDescription, Me.Text, True, 0)
+            Exit Sub
         End If
         If m_oRule.ErrNumber = 0 Then
             m_sRuleId = m_oRule.RuleId
@@ -321,7 +326,7 @@ EventErr:
         If frmDgn_TRule_Table_Renamed.ShowAndReturn(sOld, m_oRule.JoinCond, "") = System.Windows.Forms.DialogResult.OK Then
             ' sOld now holds the new table list. sDiff is old minus new, meaning the tables that
             ' were dropped. An empty old list skips the clean-up.
-            If sOld <> "" And sOld <> m_oRule.Dts Then
+            If m_oRule.Dts <> "" And sOld <> m_oRule.Dts Then
                 sDiff = PubFunc.SetMinus(m_oRule.Dts, sOld, ",")
                 If sDiff <> "" Then
                     If m_oRule.FilterCond <> "" Then
