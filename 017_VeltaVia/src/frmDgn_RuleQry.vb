@@ -135,7 +135,7 @@ Partial Friend Class frmDgn_RuleQry
                 ' DefaultButton2 makes No the default answer. No returns the user to the workflow
                 ' tab.
                 If MsgBox(sInfo, MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2, LoadResString(56144)) = MsgBoxResult.No Then
-                    tabs.SelectedIndex = 1
+                    tabs.SelectedIndex = If(m_iObjType = CESEnum_objType.EES_MultiModify, 0, 1)
                     Exit Sub
                 End If
             End If
