@@ -31,7 +31,7 @@ Friend Class frmDgn_RuleUpd
         Dim rst As System.Windows.Forms.DialogResult
         rst = Me.ShowDialog()
         If rst = Windows.Forms.DialogResult.OK Then
-            sRuleId = m_sRuleId
+            sRuleId = m_oRule.RuleId
             bIsSaveAs = m_bIsSaveAs
             oRule = m_oRule
         End If
@@ -375,7 +375,7 @@ ErrHand:
         sTabInExp = m_oRule.DtNameDest
         rstT = frmT.ShowAndReturn(nNum, sTabInExp, sExp)
         If rstT = Windows.Forms.DialogResult.OK Then
-            m_sDTs = sTabInExp
+            sDTsOld = m_sDTs
 
             oRF = New cExpressionWrapper
 
@@ -389,7 +389,7 @@ ErrHand:
                     End If
                 End If
 
-                sDTsOld = m_sDTs
+                m_sDTs = sTabInExp
                 Call GetDTsInfo()
 
 
