@@ -9,6 +9,7 @@ Public Class frmDgn_RuleUpd1Batch
     Dim m_sRuleIds As String = ""
     Dim m_bHasWf As Boolean = False
     Dim m_oWfTasks As cWfTasks
+    Dim m_bWfAsked As Boolean = False
 
     Public Function ShowAndReturn(ByVal ruleIds As String, ByVal hasWf As Boolean, ByVal wfTasks As cWfTasks) As System.Windows.Forms.DialogResult
 
@@ -107,6 +108,7 @@ Public Class frmDgn_RuleUpd1Batch
             Call ruleRepo.Connect(g_newConnState, "", "")
             Dim ruleIds() As String = Split(m_sRuleIds, ",")
             Dim i As Integer
+            m_bWfAsked = False
 
             ' Rules are saved one at a time. A failure stops the loop, and rules already updated
             ' are not undone.
@@ -120,7 +122,7 @@ Public Class frmDgn_RuleUpd1Batch
                     Exit Sub
                 End If
                 If ruleRepo.Update(rule, Nothing, "", "") = False Then
-                    Call ErrorControl.EchoError(ruleRepo.ErrNumber, rule.ErrDescription, Me.Text, True, 0)
+                    Call ErrorControl.EchoError(ruleRepo.ErrNumber, ruleRepo.ErrDescription, Me.Text, True, 0)
                     Exit Sub
                 End If
             Next
@@ -168,13 +170,14 @@ Public Class frmDgn_RuleUpd1Batch
 
         If Me.chkWorkFlowTask.Checked Then
             tIds = GetRuleProp_Tids(Me.grd, tNames, checking)
-            If String.IsNullOrEmpty(checking) = False Then
+            If String.IsNullOrEmpty(checking) = False AndAlso Not m_bWfAsked Then
                 ' No is the default button. Answering No aborts the whole batch and shows the task
                 ' grid.
                 If MsgBox(checking, vbYesNo + vbDefaultButton2, ResourceControl.LoadResString("928")) = vbNo Then
                     Me.tabs.SelectedTab = Me.TabPage2
                     Return False
                 End If
+                m_bWfAsked = True
             End If
             rule.WftIds = tIds
             rule.WftNames = tNames
