@@ -7,6 +7,7 @@ Public Class frmDgn_RuleUpdBatch
 
     Private m_bHasWf As Boolean
     Private m_oWfTasks As cWfTasks
+    Private m_bWfAsked As Boolean
 
     Function ShowAndReturn(ByVal ruleIds As String, ByVal hasWf As Boolean, _
             ByVal wfTasks As cWfTasks) As Boolean
@@ -79,6 +80,8 @@ Public Class frmDgn_RuleUpdBatch
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
+        Dim bKeepOpen As Boolean
+        m_bWfAsked = False
         Try
             Dim rule As New cRuleQry
             Dim rules As New cRuleQryRepo
@@ -94,9 +97,12 @@ Public Class frmDgn_RuleUpdBatch
                 ' A rule id that cannot be loaded throws, which ends the batch. Rules updated
                 ' before it are not rolled back.
                 If rule Is Nothing Then Throw New Exception(rules.ErrDescription)
-                ' A False result stops the batch here. Rules saved earlier in the loop stay saved,
-                ' and Finally still closes the dialog without an OK result.
-                If Not SetProperty(rule) Then Exit Sub
+                ' A False result stops the batch here. It can only occur on the first rule, before
+                ' any is saved, and the dialog stays open so the input can be corrected.
+                If Not SetProperty(rule) Then
+                    bKeepOpen = True
+                    Exit Sub
+                End If
                 If Not rules.Update(rule) Then
                     EchoMsg(rule.RuleName & ", " & rules.ErrDescription)
                     Exit Sub
@@ -110,9 +116,9 @@ Public Class frmDgn_RuleUpdBatch
         Catch ex As Exception
             EchoError(ex)
         Finally
-            ' Finally runs on every path, including the Exit Sub exits above, so the dialog always
-            ' closes after OK is pressed.
-            Me.Close()
+            ' Finally runs on every path, including the Exit Sub exits above, so the dialog closes
+            ' after OK is pressed unless SetProperty rejected the input.
+            If Not bKeepOpen Then Me.Close()
         End Try
     End Sub
 
@@ -169,12 +175,13 @@ Public Class frmDgn_RuleUpdBatch
             sText = ""
             sTask_Ids = GetRuleProp_Tids(Me.grd, sTask_Names, sText)
             ' A non-empty message from the grid read is shown as a Yes/No prompt defaulting to No.
-            ' Answering No stops the batch.
-            If Len(sText) > 0 Then
+            ' Answering No stops the batch. The prompt is shown once per batch.
+            If Len(sText) > 0 And Not m_bWfAsked Then
                 If MsgBox(sText, MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2, LoadResString(60114)) = MsgBoxResult.No Then
                     Me.tabs.SelectedTab = Me.TabPage4
                     Exit Function
                 End If
+                m_bWfAsked = True
             End If
 
             With rule
