@@ -287,7 +287,7 @@ ErrHand:
         ''shift：是修改状态下该单元格所在的起始行。因为要删除原有新增的行，此时grd.rowcount
         ''已经包含了所有新增加的数据单元格
         grd.RowCount = shift + topn + leftn + 1
-        iGrdRow = -1
+        iGrdRow = shift - 1
         ' Clamp so the heading columns never start left of column 1. With Col1 = 3 and leftn = 5,
         ' only columns 1 and 2 are used.
         If iCol1 - leftn > 0 Then
@@ -295,7 +295,7 @@ ErrHand:
         Else
             iCount = iCol1 - 1
         End If
-        grd.RowCount = iCount
+        grd.RowCount = shift + iCount
         '前面左列的单元格
         iRow = iRow1
         iRowB = iRow2
