@@ -222,6 +222,7 @@ ErrHandler:
     End Function
     Private Function ValidInput_Style(ByVal index As Integer) As Boolean
         ValidInput_Style = False
+        On Error GoTo ErrHandler
         Dim r1 As Integer, r2 As Integer
         Dim c1 As Integer, c2 As Integer
         Dim sCell As System.Windows.Forms.TextBox
@@ -234,7 +235,7 @@ ErrHandler:
 
         If Not m_iStyle = CESEnum_TabStyle.simple Then ' 非简单表的处理
             Dim s As String = ""
-            XlFunc.RngBound(_txtCells_1.Text, r1, c1, r2, c2, s)
+            XlFunc.RngBound(sCell.Text, r1, c1, r2, c2, s)
 
             ' By-row tables need a range spanning more than one row, by-column tables more than
             ' one column, and cross tables both.
@@ -384,7 +385,7 @@ ErrHandler:
 
                     .Name = grd.Text(c, 2)
                     .DataType = grd.Text(c, 4)
-                    If Not .DataType = "" Then
+                    If Not .DataType = "" AndAlso Not m_oDDs.Item(.DataType) Is Nothing Then
                         .IsIdentity = m_oDDs.Item(.DataType).IsIdentity
                         .L = m_oDDs.Item(.DataType).DataLen
                     Else
@@ -487,6 +488,7 @@ ErrHandler:
             bExternal = _optCreate_0.Checked ' 可合并时，自行选择。
             b = m_oRepo.Add(t, bExternal)
             If Not b Then
+                m_oXlTabs.Remove(t.Name)
                 Err.Raise(m_oRepo.ErrNumber, Nothing, m_oRepo.ErrDescription)
             End If
 
