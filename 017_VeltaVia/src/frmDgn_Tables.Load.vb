@@ -38,7 +38,7 @@ Partial Friend Class frmDgn_Tables
 	Public Function ShowAndReturn(ByVal rtId As String, ByRef deleteTabIds As String, ByRef tabRngChanged As Boolean) As System.Windows.Forms.DialogResult
 		m_sRtId = rtId
 
-        MyBase.ShowAndReturn()
+        ShowAndReturn = MyBase.ShowAndReturn()
         tabRngChanged = m_bTabRngChanged
 		deleteTabIds = m_sDeleteTabIds
 	End Function
@@ -159,6 +159,7 @@ Partial Friend Class frmDgn_Tables
 
         ' ShowTree walks m_oTabs, so the tables must be loaded before the tree is built.
         GetTables()
+        If m_oTabs Is Nothing Then Exit Sub
         InitSheetName()
         ShowTree()
 
