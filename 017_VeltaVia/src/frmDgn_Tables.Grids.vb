@@ -222,13 +222,13 @@ errHand:
         If columnIndex = COL_INDEX_PopClearType_Std Then
             'to be consist with runform,also clear the linkfld
             grdFld.Text(rowIndex, COL_INDEX_LinkFld) = ""
-            If f.StdType = CESEnum_StdType.cCEUnknown Then Exit Sub
+            If f.StdType = CESEnum_StdType.cCEUnknown Then m_bMonitorChange = True : Exit Sub
             If Not m_oFldRepo.RemoveStds(f) Then Err.Raise(m_oFldRepo.ErrNumber, , m_oFldRepo.ErrDescription)
         ElseIf columnIndex = COL_INDEX_PopClearType_LinkFld Then
-            If f.LinkType = cCEUnkownLinkFld Then Exit Sub
+            If f.LinkType = cCEUnkownLinkFld Then m_bMonitorChange = True : Exit Sub
             If Not m_oFldRepo.RemoveLink(f) Then Err.Raise(m_oFldRepo.ErrNumber, , m_oFldRepo.ErrDescription)
         ElseIf columnIndex = COL_INDEX_PopClearType_DataFormat Then
-            If f.DataFormat = "" Then Exit Sub
+            If f.DataFormat = "" Then m_bMonitorChange = True : Exit Sub
             If Not m_oFldRepo.RemoveDataFormat(f) Then Err.Raise(m_oFldRepo.ErrNumber, , m_oFldRepo.ErrDescription)
         End If
         grdFld.Text(rowIndex, columnIndex) = ""
