@@ -89,6 +89,7 @@ Partial Friend Class frmDgn_Tables
 		Dim bTableRenamed As Boolean
 		Dim bSaveTree As Boolean
 		Dim nLoop As Integer
+		Dim nPass As Integer
 		Dim oTab As ESRtTable
 		Dim oTabs As ESRtTables
 		Dim oESM As cESM
@@ -101,10 +102,11 @@ Partial Friend Class frmDgn_Tables
 		Dim sTabList As String
 		
 		oTabs = New ESRtTables
+		grdTable.EndEdit()
+		For nPass = 0 To 1
 		sId = ""
 		sDtId = ""
 		sTabList = ""
-		grdTable.EndEdit()
 		For nLoop = 0 To grdTable.RowCount - 1
 			'排序有变化，只需要用拖动的方式进行，系统会自动保存，所以TAB信息表保存时不再独立保存排序数组
 			' Need Validation
@@ -150,6 +152,7 @@ Partial Friend Class frmDgn_Tables
 					Err.Raise(-1, , sMsg)
 				End If
 			End If
+			If nPass = 0 Then Continue For
 			oTab.Name = sNewTabName
 			If Not oTab.InLinkServer Then
 				oTab.RealName = sNewTabName
@@ -167,6 +170,7 @@ Partial Friend Class frmDgn_Tables
 			End If
 			oTabs.Add(oTab)
 		Next 
+		Next
 		' The collection is replaced only after every row has passed validation.
 		m_oTabs = oTabs
 		oESM = New cESM
