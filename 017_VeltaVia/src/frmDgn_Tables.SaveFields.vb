@@ -86,7 +86,7 @@ Partial Class frmDgn_Tables
             ' The new name is also looked up in the alias column (21), so a name that equals
             ' another row's alias is rejected.
             nRf = grdFld.FindRow(21, sFldName, 0)
-            If nRf > 0 And nRf <> i Then
+            If nRf >= 0 And nRf <> i Then
                 grdFld.CurrentCell = grdFld.Rows(i).Cells(LoadResString(29249))
                 grdFld.Focus()
 
