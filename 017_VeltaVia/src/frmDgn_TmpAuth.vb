@@ -517,9 +517,10 @@ Public Class frmDgn_TmpAuth
     End Sub
     ''' <summary>
     ''' Builds the row's query-condition string as "fieldId,type" items joined by "|". Type 0 to 3
-    ''' stands for chkFld1 to chkFld4, and a checked chkFld5 adds one empty item. Example: field 12
-    ''' in cboFld1, field 7 in cboFld3 and chkFld5 checked give "|12,0|7,2|", which is cut to
-    ''' "12,0|7,2|". A box that is checked with no field chosen adds nothing.
+    ''' stands for chkFld1 to chkFld4, and a checked chkFld5 adds one item with no id and the
+    ''' expression type E. Example: field 12 in cboFld1, field 7 in cboFld3 and chkFld5 checked give
+    ''' "|12,0|7,2|,E", which is cut to "12,0|7,2|,E". A box that is checked with no field chosen
+    ''' adds nothing.
     ''' </summary>
     Private Function GetByFlds_() As String
 
@@ -537,7 +538,7 @@ Public Class frmDgn_TmpAuth
             byflds = byflds & "|" & cboFld4.ItemData & "," & 3
         End If
         If chkFld5.Checked Then
-            byflds = byflds & "|"
+            byflds = byflds & "|" & "," & CInt(CESEnum_ExpDataType.ES_TypeExp)
         End If
         If byflds <> "" Then
             ' Drops the leading "|" left by the first item; an empty result stays empty.
@@ -625,7 +626,7 @@ Public Class frmDgn_TmpAuth
             ' compare without case because of Option Compare Text.
             If sRoleNames <> "" Then
                 strRoleNames = Split(sRoleNames, ",")
-                strDepts = Split(sDepts, ",")
+                strDepts = Split(sDepts, "|")
                 For n = 0 To UBound(strRoleNames)
                     If strRoleNames(n) = grdAuth.Text(i, CESEnum_GrdCol.RoleName) And IsSame(strDepts(n), grdAuth.Text(i, CESEnum_GrdCol.DeptNames)) = False Then
                         EchoMsg(LoadResString(1355, 1356))
@@ -636,7 +637,7 @@ Public Class frmDgn_TmpAuth
 
 
                 sRoleNames = sRoleNames & "," & grdAuth.Text(i, CESEnum_GrdCol.RoleName)
-                sDepts = sDepts & "," & grdAuth.Text(i, CESEnum_GrdCol.DeptNames)
+                sDepts = sDepts & "|" & grdAuth.Text(i, CESEnum_GrdCol.DeptNames)
             Else
                 sRoleNames = grdAuth.Text(i, CESEnum_GrdCol.RoleName)
                 sDepts = grdAuth.Text(i, CESEnum_GrdCol.DeptNames)
@@ -776,7 +777,7 @@ Public Class frmDgn_TmpAuth
 
         If aci.AdvRead.ReadScope = CESEnum_TmpReadScope.ES_UsrByExpr Then
 
-            ' Items without a comma, such as the empty one added for chkFld5, are skipped. Types 0
+            ' Items without a comma are skipped. Types 0
             ' to 3 fill the field combos, and a type of 4 or more checks chkFld5.
             a = Split(aci.AdvRead.ByFlds, "|", , CompareMethod.Text)
             For i = 0 To UBound(a)
