@@ -155,6 +155,8 @@ Public Class frmDgn_TmpClass
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            ' Abort tells the caller the dialog could not be prepared, as distinct from a user cancel.
+            Me.DialogResult = Windows.Forms.DialogResult.Abort
         Finally
             oTmpClass = Nothing
         End Try
@@ -177,11 +179,12 @@ Public Class frmDgn_TmpClass
         End If
     End Function
     Private Function ClearSpecChar(ByVal s As String) As String
-        ' Trimming happens before removal, so "x ;" becomes "x " with its trailing space kept.
+        ' Trimming happens again after removal, so "x ;" becomes "x" with no trailing space.
         s = Trim(s)
         s = Replace(s, "'", "", 1, -1, CompareMethod.Text)
         s = Replace(s, """", "", 1, -1, CompareMethod.Text)
         s = Replace(s, ";", "", 1, -1, CompareMethod.Text)
+        s = Trim(s)
         ClearSpecChar = s
     End Function
 
