@@ -57,7 +57,7 @@ Public Class frmDgn_TmpNew : Inherits BaseDialogForm
         newThread.Start()
         newThread.Join()
 
-        ' m_sFileName is never cleared, so cancelling a later pick keeps the earlier file.
+        ' m_sFileName is cleared with the file name box, so cancelling a later pick keeps only a file still shown.
         If m_sFileName = "" Then Exit Sub
         txtFileName.Text = m_sFileName
 
@@ -224,8 +224,9 @@ ErrorHandler:
         cmdFile.Enabled = Not optLayout0.Checked
         If optLayout0.Checked = True Then
             txtFileName.Text = ""
-            ' Returning to the default layout drops the chosen file and resets the format to Xls.
-            m_oTmp.FileFormat = CommonLib.CESEnum_fileFormat.Xls
+            m_sFileName = ""
+            ' Returning to the default layout drops the chosen file and resets the format as in Load.
+            m_oTmp.FileFormat = If(m_iXlFileFormat = CommonLib.CESEnum_fileFormat.Xls, CommonLib.CESEnum_fileFormat.Xls, CommonLib.CESEnum_fileFormat.Xlsx)
         End If
     End Sub
 
