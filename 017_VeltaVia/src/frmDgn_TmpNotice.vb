@@ -86,7 +86,9 @@ Error_Renamed:
             ' A blank or whitespace-only filter deletes the stored rule for this template instead
             ' of saving an empty one.
             If Me.txtFilter.Text.Trim = "" Then
-                Call m_oRepo.Delete(m_oTmpNotice.RtId)
+                If m_oRepo.Delete(m_oTmpNotice.RtId) = False Then
+                    Err.Raise(m_oRepo.ErrNumber, , m_oRepo.ErrDescription)
+                End If
             ElseIf m_oRepo.Save(m_oTmpNotice) = False Then
                 Err.Raise(m_oRepo.ErrNumber, , m_oRepo.ErrDescription)
             End If
@@ -185,6 +187,7 @@ Error_Renamed:
         On Error GoTo Error_Renamed
         m_oTmpNotice = m_oRepo.GetOne(m_sRtId)
         If m_oTmpNotice Is Nothing Then
+            cmdOk.Enabled = False
             Err.Raise(m_oRepo.ErrNumber(), , m_oRepo.ErrDescription())
         End If
         cboName.Enabled = False
