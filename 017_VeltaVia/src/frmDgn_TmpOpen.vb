@@ -54,6 +54,7 @@ ByRef bCreateNew As Boolean) As DialogResult
             True, False, False, False, False, False)
         If m_oTmps Is Nothing Then
             EchoError(m_oRepo.ErrNumber, m_oRepo.ErrDescription)
+            m_oTmps = New cTmps
         End If
         Exit Sub
 L0:
@@ -107,8 +108,8 @@ L0:
         ' Pruning is attempted only when every template has a class.
         If sbNoSubClass = False Then
             If tv.Nodes.Count >= 3 Then
-                If tv.Nodes(3).Name = ActViewClsNoSubClass Then
-                    tv.Remove(tv.Nodes(3).Name)
+                If tv.Nodes(2).Name = gModule.g_sClsIdxCurFile Then
+                    tv.Remove(tv.Nodes(2).Name)
                 End If
             End If
         End If
@@ -717,9 +718,9 @@ L0:
         ' that require it.
         thred.SetApartmentState(System.Threading.ApartmentState.STA)
         thred.Start()
-        ' Polls every 100 ms and pumps messages so the dialog keeps repainting. The wait ends as
-        ' soon as the thread state is anything other than Running.
-        While thred.ThreadState = System.Threading.ThreadState.Running
+        ' Polls every 100 ms and pumps messages so the dialog keeps repainting. The wait ends
+        ' when the thread has finished.
+        While thred.IsAlive
             System.Threading.Thread.Sleep(100)
             System.Windows.Forms.Application.DoEvents()
         End While
