@@ -174,7 +174,7 @@ Partial Public Class frmDgn_TmpProp
 			' go in without this check.
 			If authType = 1 Then
 				Dim j As Integer
-				For j = 1 To GrdAuth.Rows.Count
+				For j = 0 To GrdAuth.Rows.Count - 1
 					If GrdAuth.Text(j, AuthGrdcolEnum.c_m27_iUserOrRoleId) = arrIds(i) AndAlso GrdAuth.Text(j, AuthGrdcolEnum.c_m32_iAuthType) = authType Then
 						bOK = False
 						Exit For
