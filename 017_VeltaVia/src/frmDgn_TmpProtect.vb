@@ -48,9 +48,9 @@ Public Class frmDgn_TmpProtect
         If Not m_oRepo.GetSheets(m_oTmp) Then EchoError(m_oRepo)
 
         Dim i As Integer
-        ' Row i is built from Sheets(i), and btnOK writes row i back to Sheets(i) by index.
+        ' Each row keeps its sheet index in Tag, and btnOK writes the row back to that sheet.
         For i = 0 To m_oTmp.Sheets.Count - 1
-            grdProtect.Rows.Add(New Object() {m_oTmp.Sheets(i).Name, m_oTmp.Sheets(i).IfProtect})
+            grdProtect.Rows(grdProtect.Rows.Add(New Object() {m_oTmp.Sheets(i).Name, m_oTmp.Sheets(i).IfProtect})).Tag = i
         Next i
     End Sub
 
@@ -69,7 +69,7 @@ Public Class frmDgn_TmpProtect
         For i As Integer = 0 To grdProtect.RowCount - 1
             ' An empty or unchecked cell counts as 0.
             iCheckState = CInt(IIf(CBool(grdProtect.Rows(i).Cells(1).Value), 1, 0))
-            m_oTmp.Sheets(i).IfProtect = CBool(iCheckState)
+            m_oTmp.Sheets(CInt(grdProtect.Rows(i).Tag)).IfProtect = CBool(iCheckState)
             iCheckedCnt += iCheckState
         Next i
 
