@@ -117,6 +117,8 @@ Friend Class frmDgn_TmpSave
         ' reversed text has "." at position 4, so Mid keeps 10 - 4 = 6 characters, "C:\a\b", and
         ' the extension is appended. With no dot, InStr returns 0 and the whole name is kept.
         iRetFind = InStr(1, StrReverse(txtFileName.Text), "."c)
+        ' A dot that lies in a folder name, before the last backslash, is not an extension.
+        If InStr(1, StrReverse(txtFileName.Text), "\"c) > 0 AndAlso iRetFind > InStr(1, StrReverse(txtFileName.Text), "\"c) Then iRetFind = 0
         txtFileName.Text = Mid(txtFileName.Text, 1, Len(txtFileName.Text) - iRetFind) & "." & sFileFormat
 
     End Sub
