@@ -210,7 +210,7 @@ Public Class frmDgn_TmpSelect
                     Else
                         grd.SetRow(j - 1, .RtNo, .RtName, .RtId)
                         If .RtId = m_sRtId Then
-                            grd.SelectedRow(grd.RowCount - 1)
+                            grd.SelectedRow(j - 1)
                         End If
                     End If
                 End With
@@ -241,7 +241,7 @@ Public Class frmDgn_TmpSelect
                         bShow = True
                     End If
                 Else
-                    If InPath(Mid(className, 2), oTmp.Path, classText) Then
+                    If InPath(Mid(className, Len("中间类-") + 1), oTmp.Path, classText) Then
                         bShow = True
                     End If
                 End If
