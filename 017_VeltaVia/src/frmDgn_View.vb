@@ -263,7 +263,7 @@ ErrHandle:
             If Me.txtSql.Text = "" Then
                 Err.Raise(37019, , ResourceControl.LoadResString(g_iBaseCtlResMin + 19))
             ElseIf Not m_oRepo.VerifySelectSql(Trim(Me.txtSql.Text)) Then
-                Err.Raise(37032, , ResourceControl.LoadResString(g_iBaseCtlResMin + 32) & vbCrLf & "Answer:" & m_oView.ErrDescription)
+                Err.Raise(37032, , ResourceControl.LoadResString(g_iBaseCtlResMin + 32) & vbCrLf & "Answer:" & m_oRepo.ErrDescription)
             End If
         End If
         Valid = True
@@ -600,7 +600,7 @@ ErrHandle:
         pInput = New FrmPubInput
         On Error GoTo ErrHandle
 
-        sName = Me.m_sViewName & g_iBaseCtlResMin + 35
+        sName = Me.m_sViewName & ResourceControl.LoadResString(g_iBaseCtlResMin + 35)
 
         If pInput.ShowAndReturn(ResourceControl.LoadResString(g_iBaseCtlResMin + 38), ResourceControl.LoadResString(g_iBaseCtlResMin + 37), sName) <> Windows.Forms.DialogResult.OK Then Exit Sub
         '是否保存为新表
@@ -613,6 +613,7 @@ ErrHandle:
 
         With Me.m_oView
             .DirectSql = Me.cboDirectSql.SelectedIndex = 1
+            .Remark = Me.txtRemark.Text
             If Not .DirectSql Then
                 .Description = txtDesc.Text
                 .SelectStmt = ""
@@ -634,6 +635,7 @@ ErrHandle:
             Next lRow
             .AuthDesigners = sDesigners
             .UseIsNull = chkUseIsNull.Checked
+            .IsDistinct = chkDistinct.Enabled AndAlso chkDistinct.Checked
 
 
             If Not m_oRepo.CopyNew(Me.m_oView, sName) Then
