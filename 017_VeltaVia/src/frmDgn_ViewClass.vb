@@ -100,7 +100,7 @@ Public Class frmDgn_ViewClass
             End If
             ' A slash is rejected because it separates the levels of the full path.
             If InStr(1, txtName.Text, "/", CompareMethod.Text) > 0 Then
-                Err.Raise(-1, , ResourceControl.LoadResString(gc_sLanguageBadName, "名字所含的字符非法：%s。文件名中不能包含字符：\ / : * ? "" < > |"), txtName.Text)
+                Err.Raise(-1, , Replace(ResourceControl.LoadResString(gc_sLanguageBadName, "名字所含的字符非法：%s。文件名中不能包含字符：\ / : * ? "" < > |"), "%s", txtName.Text))
             End If
 
             ' Checks uniqueness only when the name or parent changed. Option Compare Text makes
