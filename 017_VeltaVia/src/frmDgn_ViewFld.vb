@@ -61,7 +61,7 @@ Partial Friend Class frmDgn_ViewFld
         Me.grd.RowCount = Me.grd.RowCount + 1
 
         '设置Up\Down按钮状态
-        UpDownState(Me.grd.RowCount)
+        UpDownState(Me.grd.CurrentRowIndex)
     End Sub
     Private Sub cmdCancel_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles cmdCancel.Click
         Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
@@ -279,7 +279,7 @@ ErrProc:
         Dim bIsDBfld As Boolean
         Dim iDataType As Enum_ExpDataType = Enum_ExpDataType.esExpUnknow
         Dim sExp As String = Me.grd.Text(e.RowIndex, e.ColumnIndex)
-        Dim oFrmExp As New frmDgn_Exp
+        Using oFrmExp As New frmDgn_Exp
         If oFrmExp.ShowAndReturn(sExp, bIsDBfld, iDataType, Enum_esExpUseFor.esExp_ViewFld, Enum_ExpDataType.esExpUnknow, m_oView.BaseTables, "", "", False, 0, "", "", "", "") = Windows.Forms.DialogResult.OK Then
             Me.grd.Text(e.RowIndex, e.ColumnIndex) = sExp
             Me.grd.Text(e.RowIndex, CESEnum_GrdCol.BaseType) = iDataType
@@ -299,10 +299,11 @@ ErrProc:
 
             End If
         End If
+        End Using
     End Sub
 
     Private Sub btnBatchSetting_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBatchSetting.Click
-        Dim FrmSelectViewFld As New frmDgn_SelectViewFld
+        Using FrmSelectViewFld As New frmDgn_SelectViewFld
         Dim sSelectedCols As String = ""
         Dim sExists As String = "", i As Integer
 
@@ -344,6 +345,7 @@ ErrProc:
             Next
 
         End If
+        End Using
     End Sub
 
     '必须执行的Grid装载后的事件

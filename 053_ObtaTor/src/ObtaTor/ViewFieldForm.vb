@@ -46,7 +46,7 @@ Class ViewFieldForm
     End Sub
     Private Sub cmdAdd_Click(sender As Object, e As System.EventArgs) Handles cmdAdd.Click
         grd.RowCount = grd.RowCount + 1
-        UpdateMoveButtons(grd.RowCount)
+        UpdateMoveButtons(grd.CurrentRowIndex)
     End Sub
 
     Private Sub cmdCancel_Click(sender As Object, e As System.EventArgs) Handles cmdCancel.Click
