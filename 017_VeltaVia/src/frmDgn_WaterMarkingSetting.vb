@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Drawing.Imaging
 Public Class frmDgn_WaterMarkingSetting
     Dim m_oESWaterMarking As ESWaterMarking
+    Dim m_sImageFormat As String
     Public Shadows Function ShowAndReturn(ByRef esWaterMarking As ESWaterMarking) As DialogResult
         m_oESWaterMarking = esWaterMarking
         Return Me.ShowDialog()
@@ -73,6 +74,7 @@ Public Class frmDgn_WaterMarkingSetting
         If frm.ShowAndReturn("字体设置", "字体设置", fontsDict, curcompny) = Windows.Forms.DialogResult.OK Then
             Me.txtFontName.Text = curcompny
         End If
+        frm.Dispose()
     End Sub
 
     Private Sub btnSelImage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSelImage.Click
@@ -81,15 +83,18 @@ Public Class frmDgn_WaterMarkingSetting
 
         ' A result of 1 is DialogResult.OK.
         If ofd.ShowDialog = 1 Then
-            Me.picPreview.Image = Image.FromFile(ofd.FileName)
+            Dim oldImage As Image = Me.picPreview.Image
+            Me.picPreview.Image = Image.FromStream(New MemoryStream(File.ReadAllBytes(ofd.FileName)))
+            If oldImage IsNot Nothing AndAlso oldImage IsNot m_oESWaterMarking.WaterMarking.Image Then oldImage.Dispose()
             ' Only ".png" is recorded as Png. Every other picked file, including jpg, is recorded
-            ' as Gif. The format is written to the settings object right away, not on OK.
+            ' as Gif. The format is written to the settings object only on OK.
             If Path.GetExtension(ofd.FileName).ToLower = ".png" Then
-                m_oESWaterMarking.WaterMarking.ImageFormat = System.Drawing.Imaging.ImageFormat.Png.ToString()
+                m_sImageFormat = System.Drawing.Imaging.ImageFormat.Png.ToString()
             Else
-                m_oESWaterMarking.WaterMarking.ImageFormat = System.Drawing.Imaging.ImageFormat.Gif.ToString()
+                m_sImageFormat = System.Drawing.Imaging.ImageFormat.Gif.ToString()
             End If
         End If
+        ofd.Dispose()
     End Sub
 
     Private Sub btnFontColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFontColor.Click
@@ -97,6 +102,7 @@ Public Class frmDgn_WaterMarkingSetting
         If colorSet.ShowDialog() = 1 Then
             Me.btnFontColor.BackColor = colorSet.Color
         End If
+        colorSet.Dispose()
     End Sub
     ''' <summary>
     ''' Returns 0 when no button is checked, whereas btnOk_Click falls back to Center.
@@ -169,6 +175,7 @@ Public Class frmDgn_WaterMarkingSetting
             m_oESWaterMarking.WaterMarking.Image = Nothing
         Else
             m_oESWaterMarking.WaterMarking.Image = Me.picPreview.Image
+            If m_sImageFormat IsNot Nothing Then m_oESWaterMarking.WaterMarking.ImageFormat = m_sImageFormat
         End If
         Me.Close()
         Me.DialogResult = Windows.Forms.DialogResult.OK
