@@ -190,14 +190,16 @@ EchoError_Renamed:
     End Sub
 
     ''' <summary>
-    ''' Joins the RoleId column of every row so the role selector can leave out ids already listed.
+    ''' Joins the RoleId column of every role row so the role selector can leave out ids already listed.
     ''' </summary>
     Private Function GetRolesInGrd() As String
         If Me.grd.RowCount = 0 Then Return ""
         Dim s As String = ""
         Dim i As Integer
         For i = 0 To Me.grd.RowCount - 1
-            AppItemToList(Me.grd.Text(i, CESEnum_GrdCol.RoleId), s)
+            If Me.grd.Text(i, CESEnum_GrdCol.AuthBy) = "0" Then
+                AppItemToList(Me.grd.Text(i, CESEnum_GrdCol.RoleId), s)
+            End If
         Next
         Return s
     End Function
