@@ -26,6 +26,7 @@ Friend Class frmDgn_wfJoint
     Private Sub CmdOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOk.Click
         Dim i As Integer
         Dim oJoint As CESType_wftJointCond
+        Dim bAnyChecked As Boolean
 
         On Error Resume Next
         If PubFunc.ClearSpecChar(txtTaskName.Text) = "" Then
@@ -41,6 +42,16 @@ Friend Class frmDgn_wfJoint
             Exit Sub
         End If
 
+        If m_bInJoint AndAlso CBool(cboCond.ItemData) Then
+            For i = 0 To grd.RowCount - 1
+                If grd.Checked(i) Then bAnyChecked = True
+            Next i
+            If Not bAnyChecked Then
+                ErrorControl.EchoMsg(ResourceControl.LoadResString(100100001), True, ResourceControl.LoadResString(100894))
+                grd.Focus()
+                Exit Sub
+            End If
+        End If
 		
 		m_oWfTask.TName = PubFunc.ClearSpecChar(txtTaskName.Text)
 		m_oWfTask.RtId = m_sRtId
