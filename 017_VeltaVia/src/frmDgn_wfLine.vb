@@ -40,11 +40,13 @@ Friend Class frmDgn_wfLine
             .ShowAndReturn(sExp, False, Enum_ExpDataType.ExpReturnInteger, Enum_esExpUseFor.ue_wfRntDef, Enum_ExpDataType.ExpReturnInteger, "", m_sRtId, "", False, 0, "", "", "", "")
             txtExp.Text = sExp
         End With
+        dlg.Dispose()
         dlg = Nothing
 
         Exit Sub
 L0:
         ErrorControl.EchoError(Err.Number, Err.Description, Me.Text, True, 0)
+        If dlg IsNot Nothing Then dlg.Dispose()
     End Sub
 
     Private Sub cmdOk_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOk.Click
