@@ -96,7 +96,7 @@ Partial Friend Class frmDgn_wfTask
         cboTransTask.Clear()
 
         ' Each entry has the form "id:name", separated by ";". For example, "3:Approve;5:Review"
-        ' adds item 3 "Approve" and item 5 "Review". An entry without ":" has no name part, and
+        ' adds item 3 "Approve" and item 5 "Review". An entry without ":" is skipped, and
         ' any text after a second ":" is dropped.
         sTasks = m_oRepo.GetAllTasks(pId)
         If sTasks = "" Then
@@ -106,8 +106,10 @@ Partial Friend Class frmDgn_wfTask
             sTasksArray = Split(sTasks, ";")
             For i = 0 To UBound(sTasksArray)
                 sName = sTasksArray(i)
-                iPosi = Split(sName, ":")(0)
-                cboTransTask.AddItem(iPosi, Split(sName, ":")(1), True)
+                If InStr(sName, ":") > 0 Then
+                    iPosi = Split(sName, ":")(0)
+                    cboTransTask.AddItem(iPosi, Split(sName, ":")(1), True)
+                End If
             Next
         End If
         ' -1 only matches the placeholder, so no real target step starts out selected.
