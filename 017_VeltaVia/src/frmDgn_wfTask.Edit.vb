@@ -464,10 +464,10 @@ ErrHandler:
 			For i = 0 To .DataTrans.Count - 1
 				dataTrainItem = .DataTrans.Item(i)
 				
-				' Rows are matched on column 5. The first item with no matching row ends the loop,
-				' so items after it are not shown either.
+				' Rows are matched on column 5. An item with no matching row is skipped, and the
+				' items after it are still shown.
 				Index = grdTrans.FindRow(5, dataTrainItem.RtfIdTo, 0)
-				If Index < 0 Then Exit For
+				If Index < 0 Then Continue For
 				
 				grdTrans.Rows(Index).Cells(0).Value = dataTrainItem.RtfIdFrom
 				' Column 6 holds True for any nonzero IfIndex.
