@@ -39,7 +39,7 @@ Partial Friend Class frmDgn_wfTask
         End With
         ' This comes from the template. A later change of task type re-enables the box for any
         ' step that is not a sub-process.
-        Me.chkPrintRead.Enabled = oTmp.Prop.UseWfPrintRead
+        Me.chkPrintRead.Enabled = oTmp.Prop.UseWfPrintRead And Not (m_iTaskType = 2)
     End Sub
 
     ''' <summary>
