@@ -355,6 +355,7 @@ H:
         PanelTodo3.Enabled = False
         PanelTodo4.Enabled = False
         PanelTodo5.Enabled = False
+        PanelTodo6.Enabled = False
 
         isIFMsg = True
         For i = 1 To 6
