@@ -35,6 +35,7 @@ Partial Friend Class frmDgn_wfTask
         oRules = m_oRepo.GetAllRules(m_sRtId)
         If oRules Is Nothing Then
             ErrorControl.EchoError(m_oRepo.ErrNumber, m_oRepo.ErrDescription)
+            Exit Sub
         End If
         For i = 0 To oRules.Count - 1
             oRule = oRules.Item(i)
@@ -139,7 +140,7 @@ Partial Friend Class frmDgn_wfTask
         _cboDlUnit_1.ItemData = 2
 
         ' Key -1 stands for "no weekday" ahead of the weekdays, which are keyed 0-6.
-        cboDlWk.AddItem(-1, "prompt36034")
+        cboDlWk.AddItem(-1, LoadResString("prompt36034"))
 
         For i = 35066 To 35072
             ' 此为按周处理
@@ -180,6 +181,7 @@ Partial Friend Class frmDgn_wfTask
             txtData.Text = grdFlds.Text(x, 8)
             txtData.Top = grdFlds.Top
             txtData.Left = grdFlds.Left
+            txtData.Visible = True
         End If
 
         Exit Sub
@@ -221,7 +223,7 @@ ErrH:
 
     Private Sub ChangeRemind()
         _cboRemind_1.Enabled = _optRemind_1.Checked And _optRemind_1.Enabled
-        _cboRemind_1.Enabled = _txtRemind_1.Enabled
+        _txtRemind_1.Enabled = _cboRemind_1.Enabled
 
     End Sub
 
@@ -244,34 +246,35 @@ ErrH:
     End Function
 
     Private Sub txtData_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtData.TextChanged
-        grdFlds.Text(grdFlds.RowCount - 1, grdFlds.ColumnCount) = txtData.Text
+        grdFlds.Text(grdFlds.CurrentRowIndex, 8) = txtData.Text
 
     End Sub
 
     Private Sub txtData_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtData.KeyDown
         Dim Cancel As Boolean
+        Dim cancelArgs As New System.ComponentModel.CancelEventArgs(Cancel)
         Select Case e.KeyCode
             Case Keys.Left
-                txtData_Validating(txtData, New System.ComponentModel.CancelEventArgs(Cancel))
-                If Cancel Then Exit Sub
+                txtData_Validating(txtData, cancelArgs)
+                If cancelArgs.Cancel Then Exit Sub
                 grdFlds.Focus()
-                grdFlds.ColumnCount = grdFlds.ColumnCount - 1
-                Call grdFlds_CellEnter(grdFlds, New System.EventArgs())
+                If grdFlds.CurrentCell.ColumnIndex > 0 Then grdFlds.CurrentCell = grdFlds.Rows(grdFlds.CurrentRowIndex).Cells(grdFlds.CurrentCell.ColumnIndex - 1)
+                Call grdFlds_CellEnter(grdFlds, New System.Windows.Forms.DataGridViewCellEventArgs(grdFlds.CurrentCell.ColumnIndex, grdFlds.CurrentRowIndex))
             Case Keys.Up
-                txtData_Validating(txtData, New System.ComponentModel.CancelEventArgs(Cancel))
-                If Cancel Then Exit Sub
+                txtData_Validating(txtData, cancelArgs)
+                If cancelArgs.Cancel Then Exit Sub
                 grdFlds.Focus()
-                If grdFlds.RowCount > 1 Then
-                    grdFlds.RowCount = grdFlds.RowCount - 1
-                    Call grdFlds_CellEnter(grdFlds, New System.EventArgs())
+                If grdFlds.CurrentRowIndex > 0 Then
+                    grdFlds.CurrentCell = grdFlds.Rows(grdFlds.CurrentRowIndex - 1).Cells(grdFlds.CurrentCell.ColumnIndex)
+                    Call grdFlds_CellEnter(grdFlds, New System.Windows.Forms.DataGridViewCellEventArgs(grdFlds.CurrentCell.ColumnIndex, grdFlds.CurrentRowIndex))
                 End If
             Case Keys.Down
-                txtData_Validating(txtData, New System.ComponentModel.CancelEventArgs(Cancel))
-                If Cancel Then Exit Sub
+                txtData_Validating(txtData, cancelArgs)
+                If cancelArgs.Cancel Then Exit Sub
                 grdFlds.Focus()
-                If grdFlds.RowCount < grdFlds.RowCount - 1 Then
-                    grdFlds.RowCount = grdFlds.RowCount + 1
-                    Call grdFlds_CellEnter(grdFlds, New System.EventArgs())
+                If grdFlds.CurrentRowIndex < grdFlds.RowCount - 1 Then
+                    grdFlds.CurrentCell = grdFlds.Rows(grdFlds.CurrentRowIndex + 1).Cells(grdFlds.CurrentCell.ColumnIndex)
+                    Call grdFlds_CellEnter(grdFlds, New System.Windows.Forms.DataGridViewCellEventArgs(grdFlds.CurrentCell.ColumnIndex, grdFlds.CurrentRowIndex))
                 End If
             Case Else
 
@@ -288,8 +291,8 @@ ErrH:
         Dim dataType As Integer
         Dim txt As String
 
-        txt = grdFlds.Text(grdFlds.RowCount, 3)
-        dataType = CInt(grdFlds.Text(grdFlds.RowCount, 9))
+        txt = grdFlds.Text(grdFlds.CurrentRowIndex, 3)
+        dataType = CInt(grdFlds.Text(grdFlds.CurrentRowIndex, 9))
         ' Type 1 must be numeric and type 3 must be a date, and failing either cancels leaving the
         ' box. Type 2 is not checked.
         Select Case dataType
