@@ -186,6 +186,7 @@ Partial Friend Class frmDgn_wfTaskAuth
             Dim tmpRole As CESType_wftRole '工作流向操作者（角色）
             For lngCount2 = 0 To lngRows - 1
                 tmpRole = m_oWftRoles.Item(lngCount2)
+                strRoleName = ""
                 For lngCount = 0 To m_oRoles.Count - 1
                     If m_oRoles.Item(lngCount).Id = tmpRole.RoleId Then
                         strRoleName = m_oRoles.Item(lngCount).Name
