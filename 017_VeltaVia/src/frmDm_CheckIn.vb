@@ -43,7 +43,9 @@ Public Class frmDm_CheckIn
 
         ElseIf m_iType = 1 Then '''''如果包括子文件夹
             ' Here ids must be a single folder id.
-            m_oDocs.GetAllInFolderIncludeSubDir(CInt(ids), True)
+            If Not m_oDocs.GetAllInFolderIncludeSubDir(CInt(ids), True) Then
+                EchoError(m_oDocs)
+            End If
         End If
 
         Dim dRe As DialogResult = Me.ShowDialog
