@@ -226,7 +226,7 @@ Public Class frmDm_DMRepositoryProp
     End Sub
 
     Private Sub txtDMDesc_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtDMDesc.KeyPress
-        If txtDMName.Text.Length > 499 And e.KeyChar <> Chr(8) Then
+        If txtDMDesc.Text.Length > 499 And e.KeyChar <> Chr(8) Then
             e.KeyChar = Convert.ToChar(0)
         End If
     End Sub
