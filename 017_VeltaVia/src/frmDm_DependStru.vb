@@ -118,6 +118,7 @@ Public Class frmDm_DependStru
                 If dependStr.EndsWith(",") Then dependStr = dependStr.Substring(0, dependStr.Length - 1)
                 If Not m_oDoc.updateDepend(m_sDelDependDBStr, m_sDependDBStr) Then
                     Call EchoError(m_oDoc)
+                    Exit Sub
                 End If
                 Me.DialogResult = Windows.Forms.DialogResult.OK
                 Me.Close()
@@ -182,9 +183,9 @@ Public Class frmDm_DependStru
                             UoGraphic.IsLine = False
                         End If
 
-                        ' The separator is removed before the key is listed, so "12<=34" is stored
-                        ' as "1234".
-                        PubFunc.AppItemToList(tmpS.Replace("<=", ""), m_sDependDBStr, ",", False)
+                        ' The separator becomes a comma before the key is listed, so "12<=34" is stored
+                        ' as the pair "12,34" that updateDepend reads.
+                        PubFunc.AppItemToList(tmpS.Replace("<=", ","), m_sDependDBStr, ",", False)
                         m_sYSelectS = ""
                     Else
                         m_sYSelectS = UoGraphic.CurrentS
@@ -288,7 +289,7 @@ Public Class frmDm_DependStru
                     Exit Sub
                 End If
                 ' The link is recorded for deletion before it is removed from the graph.
-                PubFunc.AppItemToList(UoGraphic.CurrentL.Replace("<=", ""), m_sDelDependDBStr, ",", False)
+                PubFunc.AppItemToList(UoGraphic.CurrentL.Replace("<=", ","), m_sDelDependDBStr, ",", False)
                 UoGraphic.RemoveLine(UoGraphic.CurrentL)
             End If
             If UoGraphic.CurrentS <> "" Then
@@ -299,6 +300,12 @@ Public Class frmDm_DependStru
                 End If
                 If MsgBox(ResourceControl.LoadResString(ConstMsg.CONST_MSG_COMMON_SUREDELETE, ConstMsg.CONST_MSG_ITEM_DOCNODE) & vbCrLf & ResourceControl.LoadResString(ConstMsg.CONST_MSG_DOC_NODELINEALSO, ConstMsg.CONST_MSG_ITEM_DOCINFORMATION), MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.Question, ResourceControl.LoadResString(ConstMsg.CONST_MSG_TITLE_QUESTION)) = MsgBoxResult.No Then
                     Exit Sub
+                End If
+                Dim delShape As CShape = CType(UoGraphic.Shapes(UoGraphic.CurrentS), CShape)
+                If delShape.Lines <> "" Then
+                    For Each lineKey As String In delShape.Lines.Split(","c)
+                        PubFunc.AppItemToList(lineKey.Replace("<=", ","), m_sDelDependDBStr, ",", False)
+                    Next
                 End If
                 UoGraphic.RemoveShape(UoGraphic.CurrentS)
             End If
