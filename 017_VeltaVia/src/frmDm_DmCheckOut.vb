@@ -171,6 +171,7 @@ Public Class frmDm_DmCheckOut
                     Application.DoEvents()
                 Next
                 If iCount = 0 Then
+                    btnOk.Enabled = True
                     ErrorControl.EchoMsg(ResourceControl.LoadResString(539, "没有可检出的文档!"))
                     Return
                 End If
@@ -266,6 +267,7 @@ Public Class frmDm_DmCheckOut
                     Application.DoEvents()
                 Next
                 If iCount = 0 Then
+                    btnOk.Enabled = True
                     ErrorControl.EchoMsg(ResourceControl.LoadResString(586, "没有可检出的文档!"))
                     Return
                 End If
@@ -316,7 +318,7 @@ OP:
         txtTarget.Text = DMConst.g_oDmsetting.GetWorkDir() & "\" & m_oDmDoc.pathName & "\" & m_oDmDoc.filenameUser
         m_oDmDocs = New DmDocs(g_newConnState, "", True)
         If Not m_oDmDocs.GetAllBeDepended(m_iId, False) Then
-            ErrorControl.EchoError(m_oDmDoc)
+            ErrorControl.EchoError(m_oDmDocs)
             Return Nothing
         End If
         For Each oDmDoc As DmDoc In m_oDmDocs.List
