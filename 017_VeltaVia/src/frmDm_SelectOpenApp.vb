@@ -161,14 +161,14 @@ Public Class frmDm_SelectOpenApp
                         If I_GroupIconResources.Count > 0 Then
 
                             Call AddIconFromLibrary(I_GroupIconResources, strIcon, explan, iconKey)
-                            bSuccess = True
+                            bSuccess = Me.img.Images.ContainsKey(iconKey)
                         End If
                     Catch ex As Exception
                         msg = ex.Message
                     End Try
                 End If
 
-                ' This fallback runs when the library reader threw or found no icon groups.
+                ' This fallback runs when the library reader threw or loaded no icon group.
                 If Not bSuccess Then
                     Try
                         '               図ファイルではない場合、
@@ -228,7 +228,7 @@ Public Class frmDm_SelectOpenApp
 
             If grpIR.IdIsNumeric Then
                 nowIconId = String.Format("#{0}", grpIR.Id)
-                If (String.IsNullOrEmpty(iconId) OrElse nowIconId = iconId) Then
+                If (String.IsNullOrEmpty(iconId) OrElse nowIconId = "#" & iconId) Then
                     Try
                         I_Icon.FromLibrary(resourceFile, grpIR.Id)
                     Catch
@@ -267,7 +267,7 @@ Public Class frmDm_SelectOpenApp
                 dist = 0
 
                 ' 色数で判定
-                If iex.Items(i).ColorDepth > dep Then
+                If iex.Items(i).ColorDepth > dep OrElse bestIndex = -1 OrElse iex.Items(bestIndex).IconSize <> ils.ImageSize Then
                     dep = iex.Items(i).ColorDepth
                     bestIndex = i
                 End If
