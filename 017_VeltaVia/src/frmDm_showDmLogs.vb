@@ -167,7 +167,7 @@ Public Class frmDm_showDmLogs
             ' Column 3, counted after any ROWNUM_ skip, holds the operation type; its value is
             ' replaced by the name from GetOpName when rows are filled.
             If i - iTypeCol = 3 Then '操作类型
-                iDataType = CLDBCommon.ESDataTypes.ES_INTEGER
+                iDataType = CLDBCommon.ESDataTypes.ES_NVARCHAR
             End If
             col.DataType = TransData.AdoType(iDataType)
             col.AllowDBNull = True
