@@ -84,6 +84,7 @@ Public Class frmPub_ComboToGrid
     Private Sub Grd_CellDoubleClick(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles Grd.CellDoubleClick
         ' A double-click behaves like OK, and in multi-select mode it also returns the ticked
         ' rows.
+        If e.RowIndex < 0 OrElse Not btnOk.Enabled Then Return
         btnOk_Click(btnOk, New EventArgs())
     End Sub
 End Class
