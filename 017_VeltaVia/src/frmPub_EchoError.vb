@@ -51,8 +51,8 @@ Public Class frmPub_EchoError
     End Sub
     Private Function GetErr() As String
         Dim sErrMessage As String = ""
-        sErrMessage = sErrMessage & ResourceControl.LoadResString("2228", "根据系统管理员提供的错误信息确定出错原因，如有必要，请重新登录系统或重新启动．\n若确实需要，请通知您的系统管理员！") & m_iErrNum & "\n\n"
-        sErrMessage = sErrMessage & ResourceControl.LoadResString("2229", "测试中断！\n错误说明：") & m_sErrDesc & "\n\n"
+        sErrMessage = sErrMessage & ResourceControl.LoadResString("2228", "根据系统管理员提供的错误信息确定出错原因，如有必要，请重新登录系统或重新启动．\n若确实需要，请通知您的系统管理员！").Replace("\n", vbCrLf) & m_iErrNum & vbCrLf & vbCrLf
+        sErrMessage = sErrMessage & ResourceControl.LoadResString("2229", "测试中断！\n错误说明：").Replace("\n", vbCrLf) & m_sErrDesc & vbCrLf & vbCrLf
         Return sErrMessage
     End Function
 
