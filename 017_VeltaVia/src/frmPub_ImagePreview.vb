@@ -29,9 +29,11 @@ Public Class frmPub_ImagePreview
         Dim oPic As Image = Nothing
         If IO.File.Exists(path) = True AndAlso PubFunc.FileIsImage(path) Then
             ' FileShare.Delete lets another process delete the file while it is open.
-            Dim oFs As New System.IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Delete)
-            oPic = Image.FromStream(oFs)
-            oFs.Close()
+            Using oFs As New System.IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Delete)
+                Using oTmp As Image = Image.FromStream(oFs)
+                    oPic = New Bitmap(oTmp)
+                End Using
+            End Using
         End If
         picMain.Image = oPic
     End Sub
@@ -93,7 +95,9 @@ Public Class frmPub_ImagePreview
             Dim oPic As Image
             Using File As System.IO.FileStream = System.IO.File.Open(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 Try
-                    oPic = Image.FromStream(File)
+                    Using oTmp As Image = Image.FromStream(File)
+                        oPic = New Bitmap(oTmp)
+                    End Using
                 Catch
                     ' An unreadable image hides the form instead of reporting an error.
                     Me.Hide()
