@@ -218,7 +218,8 @@ ErrHandler:
 
     '双击鼠标时触发
     Private Sub grd_CellDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grd.CellDoubleClick
-        ' Stores the clicked row before OK checks the name box.
+        ' Stores the clicked row before OK checks the name box. A double-click on a header does neither.
+        If e.RowIndex < 0 Then Exit Sub
         grd_RowEnter(sender, e)
         cmdOk_Click(cmdOk, New System.EventArgs())
     End Sub

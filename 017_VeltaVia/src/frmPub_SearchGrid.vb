@@ -33,7 +33,8 @@ Public Class frmPub_SearchGrid
     End Sub
 
     Private Sub Grid_CellDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles Grid.CellDoubleClick
-        ' A double-click takes the OK path, so it also raises OkHandler and closes the dialog.
+        ' A double-click on a row takes the OK path, so it also raises OkHandler and closes the dialog.
+        If e.RowIndex < 0 Then Return
         btnOk_Click(Me.btnOk, New System.EventArgs)
     End Sub
 End Class

@@ -372,7 +372,8 @@ L0:
 
 	Private Sub grd_CellDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grd.CellDoubleClick
 		' In multi-select mode a double-click first checks the row and adds it to the selection,
-		' then confirms.
+		' then confirms. A double-click on a header does neither.
+		If e.RowIndex < 0 Then Exit Sub
 		If chkMulti.Checked AndAlso Not grd.CheckedCell(grd.CurrentRowIndex, 0) Then
 			grd.CheckedCell(grd.CurrentRowIndex, 0) = True
 			ClickGrid(e.RowIndex, e.RowIndex)
