@@ -30,7 +30,7 @@ Public Class frmPub_SelectRole
         ' ids and names are written back whatever the dialog result, so the caller must check the
         ' returned result before using them.
         Me.m_sIds = ids
-
+        Me.m_sNames = names
         Me.m_sRolesCantSel = cantSelIds
         MyBase.ShowAndReturn()
 
@@ -78,8 +78,13 @@ Public Class frmPub_SelectRole
 
     Private Sub AddOne()
         Try
-            PubFunc.AppItemToList(Me.grdLeft.Text(Me.grdLeft.CurrentRow.Index, 2), Me.m_sIds)
-            PubFunc.AppItemToList(Me.grdLeft.Text(Me.grdLeft.CurrentRow.Index, 1), Me.m_sNames)
+            If Me.grdLeft.CurrentRow Is Nothing Then
+                Exit Sub
+            End If
+            For Each dr As DataGridViewRow In Me.grdLeft.SelectedRows
+                PubFunc.AppItemToList(Me.grdLeft.Text(dr.Index, 2), Me.m_sIds)
+                PubFunc.AppItemToList(Me.grdLeft.Text(dr.Index, 1), Me.m_sNames)
+            Next
             Me.TransRow(Me.grdLeft, Me.grdRight)
         Catch ex As Exception
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
@@ -91,9 +96,11 @@ Public Class frmPub_SelectRole
             If Me.grdRight.RowCount = 0 Then
                 Exit Sub
             End If
-            ' The texts are read before the row moves, while CurrentRowIndex still points at it.
-            PubFunc.RemoveItemFromList(Me.grdRight.Text(Me.grdRight.CurrentRowIndex, 2), Me.m_sIds)
-            PubFunc.RemoveItemFromList(Me.grdRight.Text(Me.grdRight.CurrentRowIndex, 1), Me.m_sNames)
+            ' The texts are read before the selected rows move.
+            For Each dr As DataGridViewRow In Me.grdRight.SelectedRows
+                PubFunc.RemoveItemFromList(Me.grdRight.Text(dr.Index, 2), Me.m_sIds)
+                PubFunc.RemoveItemFromList(Me.grdRight.Text(dr.Index, 1), Me.m_sNames)
+            Next
             ' The row goes back to the left grid only if it fits the current tree filter.
             ' Otherwise it is just dropped, and because its id has left m_sIds, RefreshGrid shows
             ' it again under its own class.
@@ -101,7 +108,9 @@ Public Class frmPub_SelectRole
                 Me.TransRow(Me.grdRight, Me.grdLeft)
                 Exit Sub
             End If
-            Me.grdRight.Rows.Remove(Me.grdRight.CurrentRow)
+            For Each dr As DataGridViewRow In Me.grdRight.SelectedRows
+                Me.grdRight.Rows.Remove(dr)
+            Next
         Catch ex As Exception
             ErrorControl.EchoError(-1, ex.Message, ex.Source, True, 0)
         End Try
@@ -171,6 +180,10 @@ Public Class frmPub_SelectRole
                     Continue For
                 End If
                 '不能选择的角色跳过
+                If Me.InList(oRole.Id, Me.m_sIds) Then
+                    Me.AddRoleToGrd(oRole, Me.grdRight)
+                    Continue For
+                End If
                 Me.AddRoleToGrd(oRole, Me.grdLeft)
             Next
 
