@@ -117,7 +117,7 @@ Partial Public Class frmPub_SelectTree
         With cboFldType
             .AddItem(0, ResourceControl.LoadResString(CStr(36144)), True)
             .AddItem(1, ResourceControl.LoadResString(CStr(36145)), True)
-            .ItemData = m_iTreeFldId
+            .SelectedIndex = 0
         End With
 
         m_oTrees = SimpleQry.GetStdTrees(0, gModule.goUser.Id, False, True)
@@ -133,6 +133,9 @@ Partial Public Class frmPub_SelectTree
             ' Zero means the caller gave no tree to preselect.
             If m_iTreeId <> 0 Then
                 .ItemData = m_iTreeId
+                If m_iTreeFldId <> 0 Then
+                    cboTreeFld.ItemData = m_iTreeFldId
+                End If
             End If
         End With
         Exit Sub
