@@ -146,7 +146,7 @@ EH:
             ' grd_popup looks it up.
             For Each ele In objWfts.SelectNodes("NextWft")
                 grd.RowCount = grd.RowCount + 1
-                grd.SetRow(grd.RowCount - 1, ele.GetAttribute("Tid"), ele.GetAttribute("Name"))
+                grd.SetRow(grd.RowCount - 1, ele.GetAttribute("Name"), ele.GetAttribute("Tid"))
             Next
         End If
         If m_sNextWftsUsers <> "" Then
