@@ -207,6 +207,8 @@ Friend Class frmRun_Date
             Dim b As New SolidBrush(c)
             ' Fills below the close image and leaves a 20-pixel band at the bottom.
             graphic.FillRectangle(b, New Rectangle(3, Image1.Height + 3, Me.Width - 6, Me.Height - 3 - 20))
+            b.Dispose()
+            graphic.Dispose()
         Catch ex As Exception
             EchoError(ex, -1, Text, AppInstance.ExcelAppHwnd)
         End Try
