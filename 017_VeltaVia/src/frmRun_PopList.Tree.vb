@@ -261,7 +261,7 @@ ErrHandle:
 
         Do Until Me.m_oLocalRs.eof
             skey = "TREE_" & Me.m_oLocalRs.fields("inner_key")
-            sValue = Me.m_oLocalRs.fields("value")
+            sValue = Me.m_oLocalRs.fields("NODE_TEXT")
             sFkey = RUN_SELECTTREE_KEYPREFIX & fk
             tv.AddNode(skey, sValue, sFkey, "", "", False, False, False, oColor)
 
