@@ -53,7 +53,7 @@ Partial Friend Class frmRun_PopList
             Dim strKey As String = ""
             Dim strDisplayedName As String = ""
             For j As Integer = 1 + isMult To grd.ColumnCount - 2
-                strKey = strKey & " and id " & grd.Text(index, j)
+                strKey = strKey & " and displayedName " & grd.Text(index, j)
             Next
             ' An untick whose key was never counted leaves grdSelect unchanged.
             If Not m_oDic.ContainsKey(strKey) Then
