@@ -298,6 +298,7 @@ Error_Handler:
         OnPageSizeChanged()
     End Sub
     Private Sub OnPageSizeChanged()
+        On Error GoTo Error_Handler
         If m_iRecordNum = 0 Then
             txtPagesize.Text = CStr(m_iPageSize)
             Exit Sub
@@ -309,6 +310,9 @@ Error_Handler:
 
             RefreshGrid()
         End If
+        Exit Sub
+Error_Handler:
+        EchoError(Err.Number, Err.Description, Me.Text, True, 0)
     End Sub
 
     Private Sub txtPagesize_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtPagesize.KeyDown
@@ -510,7 +514,7 @@ Error_Handler:
 
     '用于删除右边选择框的记录
     Private Sub grdSelect_CellClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles grdSelect.CellClick
-        If e.ColumnIndex <> 0 Then Exit Sub
+        If e.ColumnIndex <> 0 OrElse e.RowIndex < 0 Then Exit Sub
 
         Dim iCol As Integer '要从第几列开始记录查找
         Dim sValue As String = ""
