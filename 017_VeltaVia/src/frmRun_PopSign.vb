@@ -75,7 +75,9 @@ Partial Public Class frmRun_PopSign
             End If
             ' The SignId string is the key for both the image and the list item, so a click can
             ' find both again.
-            addSignInView(oSign.SignId.ToString(), oSign.SignatureName + "175814" + oSign.SignatureFilePath, Image.FromFile(oSign.SignatureFilePath))
+            Using oFileImage As Image = Image.FromFile(oSign.SignatureFilePath)
+                addSignInView(oSign.SignId.ToString(), oSign.SignatureName + "175814" + oSign.SignatureFilePath, New Bitmap(oFileImage))
+            End Using
         Next
 
     End Sub
