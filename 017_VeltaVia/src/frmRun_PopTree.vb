@@ -253,7 +253,7 @@ EventErr:
             sValue = m_oLocalRs.fields(V_COL)
             ' Keys already in the tree are skipped.
             If tv.GetNode(sKey) Is Nothing Then
-                tv.AddNode(sKey, sValue, "", "", "", False, False, IsSelected(sKey, sValue), oColor)
+                tv.AddNode(sKey, sValue, "", "", "", False, False, IsSelected(m_oLocalRs.fields(K_COL), sValue), oColor)
 
                 If m_oLocalRs.fields(Rs_C_COL, 0) > 0 Then
                     ' This placeholder child, shown as "...", gives the node an expander.
@@ -269,6 +269,7 @@ EventErr:
     Private Sub ShowTree_part(ByVal fk As String)
         Dim tdb As New CLDBCommon.cESParams
         DBHelper.SetCol(tdb, "fkey", fk, CLDBCommon.ESDataTypes.ESString, False, Nothing, False, -1)
+        If Not m_oLocalRs Is Nothing Then m_oLocalRs.Dispose()
         m_oLocalRs = m_oLocalConn.SelectTable(STD_TREE_TABLENAME_PREX & CStr(m_oTree.Id), "", tdb, Nothing, Nothing, Nothing)
         If m_oLocalRs.eof Then Exit Sub
 
@@ -281,7 +282,7 @@ EventErr:
             sKey = cNODEKEYPREFIX & m_oLocalRs.fields(K_COL)
             sValue = m_oLocalRs.fields(V_COL)
             sFkey = cNODEKEYPREFIX & fk
-            tv.AddNode(sKey, sValue, sFkey, "", "", False, False, IsSelected(sKey, sValue), oColor)
+            tv.AddNode(sKey, sValue, sFkey, "", "", False, False, IsSelected(m_oLocalRs.fields(K_COL), sValue), oColor)
             If m_oLocalRs.fields(Rs_C_COL, 0) > 0 Then
                 tv.AddNode(sKey & cstNodeFill, cstNodeLoading, sKey, "", "", False, False, False, oColor)
             End If
@@ -336,9 +337,9 @@ EventErr:
             '查找父节点
             For i = 0 To UBound(m_arrTreeNode)
                 ' Option Compare Text makes these comparisons case-insensitive. A candidate with
-                ' the same key or the same text as the child is never taken as its parent, so a
+                ' the same key as the child is never taken as its parent, so a
                 ' node cannot become its own parent.
-                If oTreeNode.Fkey = m_arrTreeNode(i).key And Not oTreeNode.key = m_arrTreeNode(i).key And Not oTreeNode.value = m_arrTreeNode(i).value Then
+                If oTreeNode.Fkey = m_arrTreeNode(i).key And Not oTreeNode.key = m_arrTreeNode(i).key Then
                     oFatherNode = m_arrTreeNode(i)
                     bHasFather = True
                     Exit For
@@ -620,6 +621,7 @@ EventErr:
         If tv.GetNode(k) Is Nothing Then
             ExpandNode(oLocalRs.fields(Fk_COL))
         End If
+        oLocalRs.Dispose()
         tv_AfterExpand(tv, New TreeViewEventArgs(tv.GetNode(k)))
     End Sub
     '下一查找
