@@ -32,6 +32,8 @@ Public Class frmRun_PrePrint
     End Sub
 
     Private Sub cmdPreview_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPreview.Click
+        If Valid() Then Return
+
         ReturnOk(False)
     End Sub
 
@@ -114,11 +116,11 @@ Public Class frmRun_PrePrint
             Exit Function
         End If
 
-        Dim x As Integer = CInt(Me.TextRangeStart.Text)
+        Dim x As Double = CDbl(Me.TextRangeStart.Text)
         If Not IsNumeric(Me.TextRangeEnd.Text) Then
             Exit Function
         End If
-        Dim y As Integer = CInt(Me.TextRangeEnd.Text)
+        Dim y As Double = CDbl(Me.TextRangeEnd.Text)
         If y < x Then
             Me.LabelWarning.Text = ResourceControl.LoadResString("186290")
             Me.TextRangeStart.Text = CStr(0)
