@@ -366,7 +366,7 @@ Partial Class frmRun_SelectNextUser
         Me.cmdFilter.Size = New System.Drawing.Size(108, 23)
         Me.cmdFilter.TabIndex = 13
         Me.cmdFilter.Tag = "212"
-        Me.cmdFilter.Text = "筛选(&O)"
+        Me.cmdFilter.Text = "筛选(&F)"
         Me.cmdFilter.UseVisualStyleBackColor = True
         '
         'txtFilter
