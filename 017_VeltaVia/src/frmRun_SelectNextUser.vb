@@ -505,7 +505,7 @@ ErrHandler:
                 ' Split on single spaces. Empty pieces from repeated spaces are skipped.
                 For i = 0 To UBound(aKeyWords)
                     If aKeyWords(i) <> "" Then
-                        Call AppItemToList("[XmlName] Like '*" & aKeyWords(i).ToLower & "*'", sCondition, " Or ", False)
+                        Call AppItemToList("contains(translate(@Name,'ABCDEFGHIJKLMNOPQRSTUVWXYZ','abcdefghijklmnopqrstuvwxyz'),'" & aKeyWords(i).ToLower & "')", sCondition, " or ", False)
                     End If
                 Next
             End If
@@ -514,9 +514,9 @@ ErrHandler:
                 If Me.m_bIsCmdFilter Then ''是否涉及筛选
                     ' Keyword terms are joined with Or, so they are wrapped in parentheses to keep
                     ' the department condition applying to all of them.
-                    sCondition = "[DeptId]=" & Me.cboDepts.ItemData & "  And (" & sCondition & ")"
+                    sCondition = "@DeptId=" & Me.cboDepts.ItemData & "  and (" & sCondition & ")"
                 Else
-                    sCondition = "[DeptId]=" & Me.cboDepts.ItemData
+                    sCondition = "@DeptId=" & Me.cboDepts.ItemData
                 End If
             End If
             
@@ -709,6 +709,7 @@ ErrHandler:
     End Sub
     
     Private Sub btnTreeToggle_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTreeToggle.Click
+        If Me.tv.Nodes.Count = 0 Then Exit Sub
         If Me.tv.Nodes(0).IsExpanded Then
             Me.tv.Nodes(0).Collapse()
         Else
