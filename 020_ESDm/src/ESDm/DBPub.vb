@@ -153,7 +153,7 @@ Public Class DBPub
             ps = New cESParams
             ' The server's clock is read rather than the local one, so timestamps agree across
             ' clients.
-            rs = dba.ExecQuery("select " + SqlFuncDateTime(dba.DBMSType), ps)
+            rs = dba.ExecQuery("select " + SqlFuncDateTime(dba.DBMSType) + If(dba.DBMSType = DBMSTypes.DBMS_ORACLE, " from dual", ""), ps)
             If Not m_err.CheckExecIsOk(dba, ToString) Then
                 Exit Function
             End If
@@ -222,13 +222,17 @@ Public Class DBPub
             ps.Clear()
             ps.SetText(0, "deptNo", sysVar.DeptNo, False, False)
             rs = dba.SelectTable("ES_v_DeptOrg_1", "orgNo,orgName,orgFullName", ps)
-            ' With no organization row, the Org fields keep whatever they held before, even though
-            ' the user fields changed.
+            ' With no organization row, the Org fields are cleared so they match the new user.
             If rs.rowCount > 0 Then
                 sysVar.OrgNo = rs.fieldsText("orgNo")
                 sysVar.OrgName = rs.fieldsText("orgName")
                 sysVar.OrgDispName = ""
                 sysVar.OrgFullName = rs.fieldsText("orgFullName")
+            Else
+                sysVar.OrgNo = ""
+                sysVar.OrgName = ""
+                sysVar.OrgDispName = ""
+                sysVar.OrgFullName = ""
             End If
 
             GetSysVar = True
@@ -246,6 +250,8 @@ Public Class DBPub
         Select Case type
             Case DBMSTypes.DBMS_SQLITE
                 SqlFuncDateTime = "datetime('now')"
+            Case DBMSTypes.DBMS_ORACLE
+                SqlFuncDateTime = "sysdate"
             Case DBMSTypes.DBMS_PG
                 SqlFuncDateTime = "now()"
             Case DBMSTypes.DBMS_MYSQL
