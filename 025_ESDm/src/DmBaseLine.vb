@@ -285,8 +285,9 @@ Public Class DmBaseLine
     End Function
 
     ''' <summary>
-    ''' When a different id is given, its name is read first so the log text names the baseline
-    ''' actually deleted. A missing id fails with 20501 before anything is deleted.
+    ''' When a different id is given, its name and repository are read first so the log names the
+    ''' baseline actually deleted, under its repository. A missing id fails with 20501 before
+    ''' anything is deleted.
     ''' </summary>
     Public Function Delete(ByVal baseLineId As Integer) As Boolean
         m_err.Reset()
@@ -296,7 +297,7 @@ Public Class DmBaseLine
             params.SetInt(0, "BASELINE_ID", baseLineId)
             If baseLineId <> m_iBaseLineId Then
                 Dim oRs As CLDBCommon.IESRecordset
-                oRs = m_oDba.SelectTable("ES_DMBASELINE", "BASELINE_NAME", params)
+                oRs = m_oDba.SelectTable("ES_DMBASELINE", "BASELINE_NAME,REPOSITORY_ID", params)
                 If m_err.CheckExecIsOk(m_oDba) = False Then
                     Return False
                 End If
@@ -305,14 +306,20 @@ Public Class DmBaseLine
                     Return False
                 End If
                 m_sBaseLineName = oRs.fieldsText("BASELINE_NAME")
+                m_iRepositoryId = oRs.fieldsInt("REPOSITORY_ID")
             End If
             ' The header and all four snapshot tables are removed with the same BASELINE_ID
-            ' parameter. Only the commit result decides the return value.
+            ' parameter. A failed delete stops before the commit.
             m_oDba.DeleteTable("ES_DMBASELINE", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
             m_oDba.DeleteTable("ES_DMBASELINE_FOLDER", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
             m_oDba.DeleteTable("ES_DMBASELINE_DOCS", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
             m_oDba.DeleteTable("ES_DMBASELINE_DOC_LINK", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
             m_oDba.DeleteTable("ES_DMBASELINE_DOC_DEPEND", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
             If m_oDba.CommitTrans() = False Then
                 m_err.CheckExecIsOk(m_oDba)
                 Return False

@@ -425,10 +425,10 @@ Public Class DmBaseLine
 
             params.SetInt(0, "BASELINE_ID", baseLineId)
             ' For an id other than the loaded one, the name is read first so the delete log shows
-            ' the right baseline. This overwrites this object's baseLineName.
+            ' the right baseline. This overwrites this object's baseLineName and repositoryId.
             If baseLineId <> ma_iBaseLineId Then
                 Dim rs As IESRecordset
-                rs = m_oDba.SelectTable("ES_DMBASELINE", "BASELINE_NAME", params)
+                rs = m_oDba.SelectTable("ES_DMBASELINE", "BASELINE_NAME,REPOSITORY_ID", params)
                 If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
                 If rs.eof Then
                     m_err.SetError(20501, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))        '记录不存在
@@ -436,12 +436,18 @@ Public Class DmBaseLine
                     Exit Function
                 End If
                 baseLineName = rs.fieldsText("BASELINE_NAME")
+                repositoryId = rs.fieldsInt("REPOSITORY_ID")
             End If
             m_oDba.DeleteTable("ES_DMBASELINE", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
             m_oDba.DeleteTable("ES_DMBASELINE_FOLDER", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
             m_oDba.DeleteTable("ES_DMBASELINE_DOCS", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
             m_oDba.DeleteTable("ES_DMBASELINE_DOC_LINK", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
             m_oDba.DeleteTable("ES_DMBASELINE_DOC_DEPEND", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
             If Not m_oDba.CommitTrans() Then
                 m_err.CheckExecIsOk(m_oDba)
                 Delete = False
