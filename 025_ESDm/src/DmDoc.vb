@@ -694,7 +694,9 @@ Public Class DmDoc
 
             ' Must come before the upload, because the server path contains the document id and
             ' revision.
-            InitVarBeforeAdd()
+            If Not InitVarBeforeAdd() Then
+                Return False
+            End If
 
             If Not UploadFile(m_iRepositoryId, localPath, m_iDocId, m_iRevision, m_sFilenameUser, m_sRelativePhyPath) Then
                 Return False
@@ -704,7 +706,12 @@ Public Class DmDoc
                 Return False
             End If
 
-            If Not String.IsNullOrEmpty(rcId) AndAlso Not SaveCaxFormLink(m_oDba, rcId, rtId, docMatch) Then
+            ' SaveCaxFormLink records m_iRevision+1 for per-revision RCs, so it is lowered by one
+            ' for the call and the new document's revision is recorded.
+            m_iRevision -= 1
+            Dim rcOk As Boolean = String.IsNullOrEmpty(rcId) OrElse SaveCaxFormLink(m_oDba, rcId, rtId, docMatch)
+            m_iRevision += 1
+            If Not rcOk Then
                 Return False
             End If
 
@@ -1756,6 +1763,9 @@ Public Class DmDoc
         idx += 1 : params.SetText(idx, "COMMITBY_NAME", m_oConnState.loginInfo.userName)
         idx += 1 : params.SetInt(idx, "DOC_ID", m_iDocId)
         dba.ExecSql(sql, params)
+        If Not m_err.CheckExecIsOk(dba) Then
+            Return False
+        End If
 
         Return True
     End Function

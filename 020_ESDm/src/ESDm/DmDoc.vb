@@ -867,7 +867,9 @@ Namespace ESDm
 
                 ' The id has to be set before the upload, because the stored file name on the
                 ' share contains it. The revision is always reset to 1.
-                Me.SetProps2Addnew()
+                If (Not Me.SetProps2Addnew()) Then
+                    Return False
+                End If
 
                 ' The file is uploaded before the row is inserted. m_sPhyurl and the size fields
                 ' receive their values from the upload.
@@ -881,7 +883,16 @@ Namespace ESDm
 
                 ' RC rows are written only when rcId is given.
                 If Not String.IsNullOrEmpty(rcId) Then
-                    If (Not InsertRCs(m_oDba, rcId, rtId, docMatch)) Then
+                    ' InsertRCs records m_iRevision+1 for per-revision RCs, so it is lowered by one
+                    ' for the call and the new document's revision is recorded.
+                    m_iRevision = m_iRevision - 1
+                    Dim rcOk As Boolean
+                    Try
+                        rcOk = InsertRCs(m_oDba, rcId, rtId, docMatch)
+                    Finally
+                        m_iRevision = m_iRevision + 1
+                    End Try
+                    If (Not rcOk) Then
                         Return False
                     End If
                 End If
@@ -2613,6 +2624,9 @@ Namespace ESDm
             PPaSet.SetInt(arg1, "DOC_ID", m_nDocId)
 
             dba.ExecSql(sSql, PPaSet)
+            If Not Me.m_err.CheckExecIsOk(dba) Then
+                Return False
+            End If
 
             Return True
 

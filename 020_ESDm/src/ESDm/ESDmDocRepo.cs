@@ -848,11 +848,11 @@ using System.IO;
                 rcTable.SetFldValue("CAXFORM", 1);//文档代号
                 rcTable.SetFldValue("RT_ID", rtId);
                 // REVISION is 0 when matching by document code only. With code plus version it is
-                // Revision + 1.
+                // the document's revision: 1 for a new one, the new one after CheckIn_ raised it.
                 int rv = 0;//文档代号：没有版本
                 if (docMatch == CesEnum_DocMatch.EveryRevisionHasOneRc)//文档代号 + 版本
                 {
-                    rv = Revision + 1;
+                    rv = Revision;
                 }
                 rcTable.SetFldValue("REVISION", rv);
                 // This is called from inside Add/CheckIn transactions, and BeginTrans joins any
