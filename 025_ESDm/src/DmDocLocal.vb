@@ -30,6 +30,7 @@ Public Class DmDocLocal
                 Exit Function
 
             End If
+            ExitActionFlag = True
 
             Dim fldNum As Integer
 
@@ -184,7 +185,7 @@ Public Class DmDocLocal
                 ' Known CAD extensions match by prefix, so stored paths with a trailing suffix
                 ' still match.
                 cESP.SetText(0, "LOCAL_PATH", filePath & "%", , , "like")
-            ElseIf IsNumeric(filePath.Substring(filePath.LastIndexOf(".") + 1)) And (filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".prt") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".PRT") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".asm") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".ASM") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".sec") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".SEC")) Then
+            ElseIf filePath.LastIndexOf(".") >= 0 AndAlso IsNumeric(filePath.Substring(filePath.LastIndexOf(".") + 1)) AndAlso (filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".prt") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".PRT") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".asm") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".ASM") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".sec") Or filePath.Substring(0, filePath.LastIndexOf(".")).EndsWith(".SEC")) Then
                 cESP.SetText(0, "LOCAL_PATH", filePath.Substring(0, filePath.LastIndexOf(".")) & "%", , , "like")
             Else
                 cESP.SetText(0, "LOCAL_PATH", filePath)

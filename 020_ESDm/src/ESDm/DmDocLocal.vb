@@ -38,6 +38,7 @@ Public Class DmDocLocal
                 Call m_err.CheckExecIsOk(m_oDba, "")
                 Return False
             End If
+            bNest = True
 
             oParams = New CLDBCommon.cESParams
             Call oParams.SetInt(0, "DOC_ID", lDocId, False, Nothing)
@@ -163,13 +164,13 @@ Public Class DmDocLocal
             If (".prt|.asm|.drw|.frm|.lay|.sec|.dgm|.rep|.mrk|.igs|.des|.stl|.wrl|.set|.vda|.stp|.stl|.obj" _
 & "|.PRT|.ASM|.DRW|.FRM|.LAY|.SEC|.DGM|.REP|.MRK|.IGS|.DES|.STL|.WRL|.SET|.VDA|.STP|.STL|.OBJ").Contains(sLocalPath.Substring(sLocalPath.Length - 4, 4)) Then
                 Call oParams.SetText(0, "LOCAL_PATH", CType(sLocalPath + "%", String), False, False, "like")
-            ElseIf IsNumeric(sLocalPath.Substring(sLocalPath.LastIndexOf(".") + 1)) And _
+            ElseIf sLocalPath.LastIndexOf(".") >= 0 AndAlso IsNumeric(sLocalPath.Substring(sLocalPath.LastIndexOf(".") + 1)) AndAlso _
                 (sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".prt") Or sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".PRT") Or _
                 sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".asm") Or sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".ASM") Or _
                 sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".sec") Or sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".SEC")) Then
                 ' A numeric suffix after a .prt, .asm or .sec name is dropped before matching. For
-                ' example, "part.asm.12" is searched as "part.asm%". A path with no dot throws,
-                ' because both sides of And are always evaluated, and the method returns False.
+                ' example, "part.asm.12" is searched as "part.asm%". A path with no dot skips this
+                ' branch and is matched exactly below.
                 Call oParams.SetText(0, "LOCAL_PATH", CType(sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")) + "%", String), False, False, "like")
             Else
                 Call oParams.SetText(0, "LOCAL_PATH", CType(sLocalPath, String), False, False, Nothing)
