@@ -60,8 +60,7 @@ Public Class DmDocs
 
     ''' <summary>
     ''' Pages through a folder's documents. With includeSubDir it also covers every subfolder the
-    ''' user may read. Only the subfolder branch checks read rights; the single-folder branch only
-    ''' joins on the user's rows in the permission view.
+    ''' user may read. Both branches check the user's read right in the permission view.
     ''' </summary>
     Public Function GetAllInFolderIncludeSubDir(ByVal folderId As Integer, ByVal userId As Integer, ByVal dataFilter As String,
                                 Optional ByVal pageSize As Integer = 0, Optional ByVal pageIndex As Integer = 1, _
@@ -105,7 +104,7 @@ Public Class DmDocs
                 oParams.Clear()
                 sSql = String.Format("select a.* from ES_V_DMDOC a,{0} c where a.FOLDER_ID = c.FOLDER_ID ", tempFolderTb)
             Else
-                sSql = "select a.* from ES_V_DMDOC a, ES_V_DMFOLDER_WITHAUTH b where a.FOLDER_ID = b.FOLDER_ID and a.FOLDER_ID = " & folderId & " and b.USER_ID = ? "
+                sSql = "select a.* from ES_V_DMDOC a, ES_V_DMFOLDER_WITHAUTH b where a.FOLDER_ID = b.FOLDER_ID and a.FOLDER_ID = " & folderId & " and b.USER_ID = ? and b.R > 0 "
                 oParams.SetInt(0, "USER_ID", userId)
             End If
 
@@ -627,8 +626,9 @@ Public Class DmDocs
                 oRs.MoveNext()
             End While
 
-            ' With no rows the collection is left as it was; it is not cleared here.
+            ' With no rows the collection is cleared and left empty.
             If String.IsNullOrEmpty(str) Then
+                Me.Clear()
                 Return True
             Else
                 Return GetAllByDocIds(str, getDocLocalInfo)
@@ -671,6 +671,9 @@ Public Class DmDocs
                     safeIds.Add(idValue.ToString())
                 End If
             Next
+            If safeIds.Count = 0 Then
+                Return True
+            End If
             Dim strSql As String = "select * from ES_V_DMDOC where DOC_ID in ( " + String.Join(",", safeIds) + ")"
             Dim tParams As cESParams = New cESParams
             tParams.Clear()
