@@ -274,8 +274,8 @@ Public Class DmRepository
         Try
             m_err.Reset()
 
-            ' Save leaves m_bExistsDb and m_sOldName unchanged, so NewLogSave after the commit
-            ' still knows whether this was an insert or an update.
+            ' m_bExistsDb and m_sOldName are updated only after NewLogSave, which still needs them
+            ' to know whether this was an insert or an update.
             If Not m_bExistsDb Then
                 If Not Add(m_oDba) Then
                     Return False
@@ -302,6 +302,8 @@ Public Class DmRepository
             End If
 
             NewLogSave()
+            m_bExistsDb = True
+            m_sOldName = m_sName
 
             Return True
         Catch ex As System.Runtime.InteropServices.COMException
@@ -408,6 +410,7 @@ Public Class DmRepository
             Dim oParamSet As New cESParams
             oParamSet.SetInt(0, "REPOSITORY_ID", m_iRepositoryId, False)
             m_oDba.DeleteTable("ES_DMREPOSITORY", oParamSet)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
 
             '记录
             Dim obLog As DmLog
@@ -607,7 +610,9 @@ Public Class DmRepository
         Try
             '1. 检查磁盘空间
             Dim totalSize As Long = 0
-            GetFilesInfo(totalSize)
+            If Not GetFilesInfo(totalSize) Then
+                Return False
+            End If
             If WithHis Then
                 Dim totalHisSize As Long = 0
                 If Not GetHistorySpace(totalHisSize) Then
@@ -666,7 +671,9 @@ Public Class DmRepository
         Try
             '1. 检查磁盘空间
             Dim totalSize As Long = 0
-            GetFilesInfo(totalSize)
+            If Not GetFilesInfo(totalSize) Then
+                Return False
+            End If
             If WithHis Then
                 Dim totalHisSize As Long = 0
                 If Not GetHistorySpace(totalHisSize) Then
@@ -716,7 +723,9 @@ Public Class DmRepository
         Try
             '1. 检查磁盘空间
             Dim totalSize As Long = 0
-            GetFilesInfo(totalSize)
+            If Not GetFilesInfo(totalSize) Then
+                Return False
+            End If
             If WithHis Then
                 Dim totalHisSize As Long = 0
                 If Not GetHistorySpace(totalHisSize) Then
@@ -767,7 +776,9 @@ Public Class DmRepository
         Try
             '1. 检查磁盘空间
             Dim totalSize As Long = 0
-            GetFilesInfo(totalSize)
+            If Not GetFilesInfo(totalSize) Then
+                Return False
+            End If
             If WithHis Then
                 Dim totalHisSize As Long = 0
                 If Not GetHistorySpace(totalHisSize) Then

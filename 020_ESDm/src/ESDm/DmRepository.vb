@@ -325,6 +325,8 @@ Public Class DmRepository
 
             '记录日志
             SaveLog()
+            m_bExistsDb = True
+            csavedName = cname
 
             Return True
         Catch e As COMException
@@ -438,6 +440,7 @@ Public Class DmRepository
             Dim params As New cESParams
             params.SetInt(0, "REPOSITORY_ID", crepositoryId)
             m_oDba.DeleteTable("ES_DMREPOSITORY", params)
+            If Not m_err.CheckExecIsOk(m_oDba) Then Return False
 
             ' The log is built first but not saved, because the folder deletion takes it as an
             ' argument. It is saved only after the folder delete succeeds.
@@ -621,7 +624,9 @@ Public Class DmRepository
             '数据空间
             Dim dataSpace As Long
             dataSpace = 0
-            Call GetFilesInfo(dataSpace)
+            If Not GetFilesInfo(dataSpace) Then
+                Return False
+            End If
             '历史空间
             If WithHis Then
                 Dim hisSpace As Long
@@ -685,7 +690,9 @@ Public Class DmRepository
             '数据空间
             Dim dataSpace As Long
             dataSpace = 0
-            Call GetFilesInfo(dataSpace)
+            If Not GetFilesInfo(dataSpace) Then
+                Return False
+            End If
             '历史空间
             If WithHis Then
                 Dim hisSpace As Long
@@ -735,7 +742,9 @@ Public Class DmRepository
             '数据空间
             Dim dataSpace As Long
             dataSpace = 0
-            Call GetFilesInfo(dataSpace)
+            If Not GetFilesInfo(dataSpace) Then
+                Return False
+            End If
             '历史空间
             If WithHis Then
                 Dim hisSpace As Long
@@ -785,7 +794,9 @@ Public Class DmRepository
             '数据空间
             Dim dataSpace As Long
             dataSpace = 0
-            Call GetFilesInfo(dataSpace)
+            If Not GetFilesInfo(dataSpace) Then
+                Return False
+            End If
             '历史空间
             If WithHis Then
                 Dim hisSpace As Long
@@ -834,7 +845,9 @@ Public Class DmRepository
         Try
             Dim params As New cESParams
             params.SetText(0, "WinUserPWd", winUserPwd)
-            m_oDba.UpdateTable("ES_DMREPOSITORY", params)
+            Dim params2 As New cESParams
+            params2.SetInt(0, "REPOSITORY_ID", crepositoryId)
+            m_oDba.UpdateTable("ES_DMREPOSITORY", params, params2)
 
             If Not m_err.CheckExecIsOk(m_oDba) Then Exit Function
 
