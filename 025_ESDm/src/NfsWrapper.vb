@@ -405,6 +405,7 @@ Public Class NfsWrapper
             Me.m_err.Reset()
             Me.NfsCmdLogin()
             Dim objRepository As DmRepository = Me.GetRepository(RepositoryId)
+            If objRepository Is Nothing Then Return False
             ' With history the whole repository folder is copied. Without it only the trunk
             ' subfolder is copied.
             If withHis Then
@@ -430,6 +431,7 @@ Public Class NfsWrapper
             Me.m_err.Reset()
             Me.NfsCmdLogin()
             Dim objRepository As DmRepository = Me.GetRepository(RepositoryId)
+            If objRepository Is Nothing Then Return False
             ' Copies trunk, history and baseline in that order into the same BackUpPath. A failure
             ' stops the remaining copies, and folders already copied stay in place.
             If withHis Then
@@ -463,6 +465,7 @@ Public Class NfsWrapper
             Me.m_err.Reset()
             Me.NfsCmdLogin()
             Dim objRepository As DmRepository = Me.GetRepository(RepositoryId)
+            If objRepository Is Nothing Then Return False
             Dim totalbyte As Integer
             ' Same order and stop-on-failure rule as copyOnRepository, but through DownloadFolder.
             ' totalbyte is shared by all three calls.
@@ -497,6 +500,7 @@ Public Class NfsWrapper
             Me.m_err.Reset()
             Me.NfsCmdLogin()
             Dim objRepository As DmRepository = Me.GetRepository(RepositoryId)
+            If objRepository Is Nothing Then Return False
             Dim totalbyte As Integer
             ' The source paths come from the repository record, while the target server and
             ' credentials come from the caller. Each subfolder goes to BackUpPath in order trunk,

@@ -449,6 +449,12 @@ Public Class NfsWrapper
             m_err.Reset()
             NfsLogin()
             Dim repository As DmRepository = getRepository(RepositoryId)
+            If repository Is Nothing Then
+                If Not m_err.HasError() Then
+                    m_err.SetError(-1, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), RepositoryId), "")
+                End If
+                Return False
+            End If
             ' With history, the whole repository folder is copied. Without it, only trunk is
             ' copied.
             If withHis Then
@@ -483,6 +489,12 @@ Public Class NfsWrapper
             m_err.Reset()
             NfsLogin()
             Dim repository As DmRepository = getRepository(RepositoryId)
+            If repository Is Nothing Then
+                If Not m_err.HasError() Then
+                    m_err.SetError(-1, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), RepositoryId), "")
+                End If
+                Return False
+            End If
             If withHis Then
                 ' trunk, history and baseline are each copied into the same BackUpPath in that
                 ' order. The first failure stops the sequence, and folders already copied stay in
@@ -525,6 +537,12 @@ Public Class NfsWrapper
             m_err.Reset()
             NfsLogin()
             Dim repository As DmRepository = getRepository(RepositoryId)
+            If repository Is Nothing Then
+                If Not m_err.HasError() Then
+                    m_err.SetError(-1, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), RepositoryId), "")
+                End If
+                Return False
+            End If
             If withHis Then
                 ' Same order and stop-on-first-failure rule as copyOnRepository, but each folder
                 ' is downloaded into BackUpPath instead of copied on the server.
@@ -567,6 +585,12 @@ Public Class NfsWrapper
             m_err.Reset()
             NfsLogin()
             Dim repository As DmRepository = getRepository(RepositoryId)
+            If repository Is Nothing Then
+                If Not m_err.HasError() Then
+                    m_err.SetError(-1, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), RepositoryId), "")
+                End If
+                Return False
+            End If
             If withHis Then
                 ' The source is the repository's local phyPath. The target server and credentials
                 ' come from the parameters, not from the repository record.
