@@ -215,6 +215,10 @@ Namespace ESWC130023
                     If Not (m_field Is Nothing) Then Exit For
                 Next
             End If
+            If m_field Is Nothing Then
+                ErrInfo.SetError(-250, "fld" & m_fieldId, "")
+                Return False
+            End If
 
             ' The return type is always read from the first FldStd entry, before any dynamic-code
             ' override below.
@@ -246,10 +250,10 @@ Namespace ESWC130023
                     Return False
                 End If
 
-                ' A failure here is recorded in ErrInfo, but the function still returns True, so
-                ' callers that need the local data must also check ErrInfo.
+                ' A failure here is recorded in ErrInfo, and the function returns False.
                 If m_treeRepo.CreateLocalData(m_connInfo.localDBKey, stdTree, m_localCount, m_bookProp.RtId, m_bookProp.kk, Nothing) = False Then
                     ErrInfo.CheckExecIsOk(m_treeRepo.ErrNumber, m_treeRepo.ErrDescription, "")
+                    Return False
                 End If
 
                 Return True
@@ -302,7 +306,7 @@ Namespace ESWC130023
                         Dim f1 As XmlElement = m_tpRoot.SelectSingleNode("window0/TreeFillSpec/fld" & v)
                         Dim p1 As XmlElement = f1.ParentNode
                         Dim rt As String = p1.GetAttribute("Rt")
-                        Dim fs1 As XmlElement = p.SelectSingleNode("fillsheet" & rt)
+                        Dim fs1 As XmlElement = p.SelectSingleNode("FillSheet[@Rt='" & rt & "']")
                         Dim r As XmlElement
                         If fs1 Is Nothing Then
                             fs1 = m_fillXml.CreateElement("FillSheet")
@@ -339,7 +343,7 @@ Namespace ESWC130023
                             For bb = 0 To aa.Length - 1
                                 If bb > 0 Then
                                     If bb + 1 > fs1.ChildNodes.Count Then
-                                        r = m_fillXml.CreateElement("FillRng")
+                                        r = m_fillXml.CreateElement("FillRange")
                                         fs1.AppendChild(r)
                                         r.SetAttribute("FRng", bb + 1)
                                     Else
