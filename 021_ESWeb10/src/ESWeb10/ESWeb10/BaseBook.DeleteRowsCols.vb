@@ -269,7 +269,7 @@ Partial Public Class BaseBook
             Next
         End If
 
-        If d + e <= oSheet(j).Count - 1 AndAlso Sheetb > 0 Then
+        If d + e <= oSheet(Sheetb).Count - 1 AndAlso Sheetb > 0 Then
             For h = Sheetb To Sheetd
                 If f_itemExists(h, LatestConStrC, "") = True Then
                     Continue For
