@@ -84,6 +84,7 @@ Partial Public Class BaseBook
         '所有Sheet
         For Each Sheets In oSheets
             nullM = ""
+            nullMAll = ""
             ' The sheetNo attribute is 1-based. The 0-based value is what getCellVal and the error
             ' entries receive.
             sheetNo = CInt(Sheets.GetAttribute("sheetNo") - 1)
@@ -170,7 +171,7 @@ Partial Public Class BaseBook
                         errSpec.Add(errSpecItem)
                     End If
 
-                    RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), Xml.XmlElement)
+                    RcNewOld = CType(TrNew.SelectSingleNode("Td[@style='" & TrStyle & "']"), Xml.XmlElement)
                     If RcNewOld Is Nothing Then
                         RcNewOld = doc.CreateElement("Td")
                         TrNew.AppendChild(RcNewOld)
@@ -279,7 +280,7 @@ Partial Public Class BaseBook
                         End If
 
                         If Not isNew Then
-                            RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), Xml.XmlElement)
+                            RcNewOld = CType(TrNew.SelectSingleNode("Td[@style='" & TrStyle & "']"), Xml.XmlElement)
                         End If
                         If RcNewOld Is Nothing OrElse isNew Then
                             RcNewOld = doc.CreateElement("Td")
@@ -386,8 +387,8 @@ Partial Public Class BaseBook
 
                 needHide = False
 
-                For i = 0 To ra - 1
-                    For j = 0 To ca - 1
+                For i = 0 To ca - 1
+                    For j = 0 To ra - 1
                         okShowRow = True
                         okToDel = True
                         If childR > Area.ChildNodes.Count - 1 Then
@@ -429,7 +430,7 @@ Partial Public Class BaseBook
                                 ' Only cells with Hide 0 can mark the row as having a visible
                                 ' entry. okToDel, which decides showRow, reacts to an entry in any
                                 ' cell.
-                                If Td.GetAttribute("Hide") = 0 Then
+                                If Td.GetAttribute("Hide") = "0" Then
                                     okShowRow = False
                                 End If
                             End If
@@ -438,24 +439,24 @@ Partial Public Class BaseBook
                             Else
                                 If needChkNull AndAlso Td.GetAttribute("notNull") = 1 Then
                                     errSpecS = (colNo).ToString & "/" & (rowNo).ToString
-                                    ' Wrapping both sides in commas makes the match whole-entry.
-                                    ' For example, "1/2" is not found inside ",11/2,", so the same
+                                    ' A leading comma and a trailing slash make the match whole-cell.
+                                    ' For example, ",1/2/" is not found inside ",11/2/,", so the same
                                     ' cell is reported only once per sheet.
-                                    If ("," & nullMAll & ",").IndexOf("," & errSpecS & ",") < 0 Then
-                                        nullM = nullM & "," & errSpecS
+                                    If ("," & nullMAll & ",").IndexOf("," & errSpecS & "/") < 0 Then
+                                        nullM = nullM & "," & errSpecS & "/" & Td.GetAttribute("uDA_Assist_Input")
                                     End If
 
                                     ' needHide is reset only per sheet. Once one visible required
                                     ' cell is empty, later rows of the sheet report their empty
                                     ' required cells too.
-                                    If Td.GetAttribute("Hide") = 0 Then
+                                    If Td.GetAttribute("Hide") = "0" Then
                                         needHide = True
                                     End If
                                 End If
                             End If
 
                             If Not isNew Then
-                                RcNewOld = CType(TrNew.SelectSingleNode("Td[@Ca='" & TrStyle & "']"), Xml.XmlElement)
+                                RcNewOld = CType(TrNew.SelectSingleNode("Td[@style='" & TrStyle & "']"), Xml.XmlElement)
                             End If
                             If isNew OrElse RcNewOld Is Nothing Then
                                 RcNewOld = doc.CreateElement("Td")
@@ -520,10 +521,9 @@ Partial Public Class BaseBook
                         errSpecItem.Add("row", Split(errSpecSa(csI), "/")(1))
                         errSpecItem.Add("error", "notNull")
 
-                        ' Td here is the last cell visited in the row loop, so every entry takes
-                        ' that cell's uDA_Assist_Input.
-                        If Td.GetAttribute("uDA_Assist_Input") <> "" Then
-                            errSpecItem.Add("uDA_Assist_Input", Td.GetAttribute("uDA_Assist_Input"))
+                        ' The third part of each entry holds that cell's uDA_Assist_Input.
+                        If Split(errSpecSa(csI), "/")(2) <> "" Then
+                            errSpecItem.Add("uDA_Assist_Input", Split(errSpecSa(csI), "/")(2))
                         End If
 
                         errSpec.Add(errSpecItem)
