@@ -162,7 +162,7 @@ Partial Public Class BaseBook
             Next
 
             ' remove all headers in fcsAll
-            nodes = specialRoot.SelectNodes(DynamicCast.CCBOUalBafFF61rhLi1(DynamicCast.pVt7PmX8gyqhQMBlsy2) & filter)
+            nodes = allRoot.SelectNodes(DynamicCast.CCBOUalBafFF61rhLi1(DynamicCast.pVt7PmX8gyqhQMBlsy2) & filter)
 
             For Each node In nodes
                 node.ParentNode.RemoveChild(CType(node, Xml.XmlNode))
