@@ -75,7 +75,7 @@ Namespace ESWeb10.ESWeb10
             ' added in the first loop. Cells already present are protected by the calculator's own
             ' checks.
             If bHasIkfm3calOnTable Then
-                oNodes = moFsRoot.SelectNodes("//t[x[@ikfm3cal]]")
+                oNodes = moFsRoot.SelectNodes("//t[x[@ikfm3cal]]/r")
                 For Each oCell In oNodes
                     GetNeedCalOnRCNode(oCell)
                 Next
@@ -195,7 +195,8 @@ Namespace ESWeb10.ESWeb10
         Private Sub AddAllNeedCalFmlCellsAfterInvokeSelectTable(ByVal sSelChoice As String, ByVal lTableIndex As Integer, ByVal lBegin As Integer, ByVal lEnd As Integer)
             ''指定了全部要保存的结果Cells
             '防止条件计算公式需要一些条件单元格
-            Dim oNodes As XmlNodeList = Me.moFsRoot.SelectNodes("//t[@i=" & lTableIndex.ToString & "]/r[@fx>=" & lEnd.ToString & " and @fy>=" & lBegin.ToString & "]")
+            Dim sFlt As String = If(sSelChoice = "y", "@fy<=" & lEnd.ToString & " and (@f_re>=" & lBegin.ToString & " or (not(@f_re) and @fy>=" & lBegin.ToString & "))", "@fx<=" & lEnd.ToString & " and (@f_ce>=" & lBegin.ToString & " or (not(@f_ce) and @fx>=" & lBegin.ToString & "))")
+            Dim oNodes As XmlNodeList = Me.moFsRoot.SelectNodes("//t[@i=" & lTableIndex.ToString & "]/r[" & sFlt & "]")
             If oNodes.Count = 0 Then Exit Sub
             Dim lCurCRow As Integer, lCurCCol As Integer, lHigh As Integer, lWide As Integer
             Dim sCellId As String
