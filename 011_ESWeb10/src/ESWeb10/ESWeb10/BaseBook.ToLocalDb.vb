@@ -423,7 +423,7 @@ Namespace ESWeb10.ESWeb10
             For i = 1 To iTs
                 t = m_oTabs.item(i)
                 If t.Style = CESEnum_TabStyle.SingleModify Then
-                    If Not xl_2_localDb_1(t, "") Then Return False
+                    If Not xl_2_localDb_1(t, "") Then m_oDba.RollbackTrans() : Return False
                 Else
                     ' Single-record tables are always saved. Multi-record tables are saved only
                     ' when detailTabs is empty or names their LocalName.

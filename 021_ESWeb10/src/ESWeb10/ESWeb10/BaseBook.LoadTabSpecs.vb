@@ -352,11 +352,13 @@ Namespace ESWeb10.ESWeb10
                 If one.Style = CESEnum_TabStyle.LINEAR Then
                     If Not Update1LnrTableForValScp(one) Then
                         xl_2_localDb = False
+                        m_oDba.RollbackTrans()
                         Exit Function
                     End If
                 ElseIf String.IsNullOrEmpty(detailTabs) OrElse f_itemExists(one.LocalName, detailTabs) Then
                     If Not FillTable(one, "", hasMatchRng, rngLimit, False) Then
                         xl_2_localDb = False
+                        m_oDba.RollbackTrans()
                         Exit Function
                     End If
                 End If
