@@ -432,9 +432,8 @@ errH:
 
             End Try
 
-            ' Callers pass bEmpty as True; it is only cleared, except for an invalid date, which
-            ' resets it to True.
-            If bEmpty = True And IsNothing(c) = False Then
+            ' Callers pass bEmpty as True; it is only ever cleared.
+            If IsNothing(c) = False Then
                 If fldType = CESEnum_BaseType.xlcConst Then
                     ' A non-numeric constant never marks its record as having data.
                     If IsNumeric(c) Then
@@ -471,8 +470,7 @@ errH:
                     If (isok) Then
                         bEmpty = False
                     Else
-                        c = VariantType.Empty
-                        bEmpty = True
+                        c = Nothing
 
                     End If
 
