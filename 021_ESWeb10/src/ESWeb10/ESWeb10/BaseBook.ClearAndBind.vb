@@ -108,7 +108,7 @@ Partial Public Class BaseBook
 						If baseType = CESEnum_BaseType.Table OrElse baseType = CESEnum_BaseType.ResultTable Then
 							' For table fields the old value is queued with its row and column so
 							' the matching stored row can be deleted after the loop.
-							f_appItemToList(cellValue & "&&TabRow=" & row & "&&TabCol=" & col, delList, "@", True)
+							f_appItemToList(cellValue & vbTab & row & vbTab & col, delList, vbCrLf, True)
 						End If
 						cellValue = ""
 						If Not cell("comment") Is Nothing Then
@@ -258,7 +258,7 @@ Partial Public Class BaseBook
 		End If
 		m_oDBAccessor.ExecSql(sql, params, Nothing, False, Nothing)
 		If m_oDBAccessor.affectedRows > 0 Then
-			sql = "update " & m_oBookProp.kk & " set delid=1,fldid=-1 where fldid="
+			sql = Replace(sql, "select * from " & m_oBookProp.kk, "update " & m_oBookProp.kk & " set delid=1,fldid=-1")
 			m_oDBAccessor.ExecSql(sql, params, Nothing, False, Nothing)
 			If m_oDBAccessor.affectedRows > 0 Then
 				sql = "update " & m_oBookProp.kk & " set delid=1 where primntid="
@@ -332,10 +332,10 @@ Partial Public Class BaseBook
 					' that row.
 					If bindTab.Style <> CESEnum_TabStyle.stNone Then
 						m_oDBAccessor.DeleteTable(tabName, whereParams, Nothing, Nothing, Nothing)
-						rowParams.SetText(0, "type", m_oBookProp.kk, False, False, Nothing)
-						rowParams.SetInt(1, "r1", 1, False, Nothing)
-						cellParams.SetText(0, "getoraddtype", m_oBookProp.kk, False, False, Nothing)
-						cellParams.SetInt(1, "r1", 1, False, Nothing)
+						rowParams.SetText(0, "primntid", m_oBookProp.kk, False, False, Nothing)
+						rowParams.SetInt(1, "rid", 1, False, Nothing)
+						cellParams.SetText(0, "primntid", m_oBookProp.kk, False, False, Nothing)
+						cellParams.SetInt(1, "rid", 1, False, Nothing)
 						If bindTab.Style = CESEnum_TabStyle.stROW Then
 							rowParams.SetInt(2, "r1", row - bindTab.rng.r1 + 1, False, Nothing)
 							m_oDBAccessor.InsertTable(tabName, rowParams, Nothing, Nothing, Nothing)
