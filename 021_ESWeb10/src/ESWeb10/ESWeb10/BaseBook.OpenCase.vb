@@ -268,8 +268,10 @@ Partial Public Class BaseBook
                 ruleText = ""
             End If
         Next
-        ' Only the range rules are applied here. tabIds and formula are collected but not passed
-        ' on.
+        ' The cross-check rules and the range rules are applied here.
+        If Not String.IsNullOrEmpty(tabIds) Then
+            Me.DVISVp5SQ8(tabIds, formula, False, Nothing)
+        End If
         If Not String.IsNullOrEmpty(rngNames) Then
             Me.A1rStFgRAH(rngNames, rngFormula, False, Nothing)
         End If
@@ -323,11 +325,12 @@ Partial Public Class BaseBook
         If isProve And oTab.Style = CESEnum_TabStyle.Mul And Not rs.eof Then
             Dim sqlStr As String
             Dim rs2 As CLDBCommon.IESRecordset
-            ' Without isPrevVersion there is no ORDER BY, so which row is taken depends on the
-            ' database.
+            ' Rows are ordered so the highest version comes first.
             sqlStr = "select h_prove_versionno,h_versionno from " & oTab.LocalName & " Where warNo=@warNo" '主鍵的條件包括warNo amd 項次
             If isPrevVersion Then
                 sqlStr += " and h_versionno<@h_versionno order by h_prove_versionno desc,h_versionno desc"
+            Else
+                sqlStr += " order by h_prove_versionno desc,h_versionno desc"
             End If
             rs2 = Me.moDbAccessor.ExecQuery(sqlStr, moPs, Nothing)
             Using rs2
