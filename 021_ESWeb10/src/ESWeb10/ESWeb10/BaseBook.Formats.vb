@@ -279,7 +279,7 @@ Namespace ESWeb10.ESWeb10
                         Case twipKey.MangerBegin
                             ' A single block is merged as one anchor from (th,c) to (tw,tc).
                             reven = (verti > hori) Or (colend > coli)
-                            rowchange(rowi, hori, coli, itrStype, "c:InputNearTw")
+                            rowchange(rowi, hori, coli, itrStype, mergefc)
                             If reven Then MergeCellFormats(rowi, hori, coli, verti, colend)
                         ' Each row in th..tw is merged across columns c..tc.
                         Case twipKey.HorizonBegin
