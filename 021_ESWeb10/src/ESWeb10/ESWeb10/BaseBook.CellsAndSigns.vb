@@ -275,7 +275,7 @@ Partial Public Class BaseBook
                 AndAlso baseType <> 6 Then
                     moFormat.getValByStyle(fldId, cellValue, cellText)
                 End If
-                If TypeName(Me) = "ESWeb10.ESBaseBook" AndAlso
+                If TypeName(Me) = "BaseBook" AndAlso
                   PubWeb.GetWorkBookOptions(moOptions, "tableData", "zeroToBlank") = "true" AndAlso IsNumeric(d) Then
                     cellText = CStr(IIf(CDbl(d) = 0, "", cellText))
                 End If
