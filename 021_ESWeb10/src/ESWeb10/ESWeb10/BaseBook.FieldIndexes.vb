@@ -21,8 +21,8 @@ Partial Public Class BaseBook
             If nodes IsNot Nothing Then
                 parent.RemoveChild(nodes.Item(0).ParentNode)
             End If
-            ' The leading "//" searches the whole document, not just parent.
-            nodes = parent.SelectNodes("//" + nodeName + "[@" + attrName + "]/*" + "[@" + attrName + "]")
+            ' The leading "./" searches only the direct children of parent.
+            nodes = parent.SelectNodes("./" + nodeName + "[@" + attrName + "]/*" + "[@" + attrName + "]")
         Loop
     End Sub
     Private Sub AdjustSubCtrlColumns(ByVal root As System.Xml.XmlNode, _
