@@ -189,14 +189,14 @@ Partial Public Class BaseBook
                                     For Each w In z
                                         If w.Attributes.GetNamedItem(d + CStr("InsuRelaIdx")) IsNot Nothing AndAlso
                                             CLng(w.GetAttribute(d + CStr("InsuRelaIdx"))) > CLng(w.GetAttribute(d + CStr("AppliciaryIdx2"))) Then
-                                            ' The child indexes move by j - e - 1 - f. For
+                                            ' The child indexes move by e + 1 - j - f. For
                                             ' example, f = 1, j = 5 and e = 2 give a net move of
-                                            ' +1, so 7 becomes 8.
-                                            w.SetAttribute(d + CStr("InsuRelaIdx"), CDbl(w.GetAttribute(d + CStr("InsuRelaIdx"))) - f + j - e - 1)
+                                            ' -3, so 7 becomes 4.
+                                            w.SetAttribute(d + CStr("InsuRelaIdx"), CDbl(w.GetAttribute(d + CStr("InsuRelaIdx"))) - f - j + e + 1)
                                         End If
                                         If w.Attributes.GetNamedItem(d + CStr("RelaToPolhIdx")) IsNot Nothing AndAlso
                                             CLng(w.GetAttribute(d + CStr("RelaToPolhIdx"))) > CLng(w.GetAttribute(d + CStr("HesitationBIdx1"))) Then
-                                            w.SetAttribute(d + CStr("RelaToPolhIdx"), CDbl(w.GetAttribute(d + CStr("RelaToPolhIdx"))) - f + j - e - 1)
+                                            w.SetAttribute(d + CStr("RelaToPolhIdx"), CDbl(w.GetAttribute(d + CStr("RelaToPolhIdx"))) - f - j + e + 1)
                                         End If
                                     Next
                                 Else
