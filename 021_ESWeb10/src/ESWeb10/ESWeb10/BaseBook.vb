@@ -377,6 +377,7 @@ Namespace ESWeb10.ESWeb10
         moStsRoot = oXNd.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(21716))
         moIfStsRoot = oXNd.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(21726))
         moFormat = New ESFormat(moStsRoot)
+        moIfFormat = New ESFormat(moIfStsRoot)
         moBkRoot = oXNd.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(21740))
         moFcsAllRoot = oXNd.SelectSingleNode(UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(21748))
         ' RemoveAll edits the template DOM itself, so the XML saved by toSession also lacks the
