@@ -81,8 +81,8 @@ Partial Public Class BaseBook
 
       End If
 
-      oShInfo.Add("TLCol", sTLRow)
-      oShInfo.Add("TLRow", sTLCol)
+      oShInfo.Add("TLCol", sTLCol)
+      oShInfo.Add("TLRow", sTLRow)
 
       ' This call overwrites the four range variables, so the data range keys must be added before
       ' it.
