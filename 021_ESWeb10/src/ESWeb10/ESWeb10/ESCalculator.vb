@@ -462,11 +462,12 @@ Namespace ESWeb10.ESWeb10
             End If
 
             Dim cellNd As XmlElement = tsPos.SelectSingleNode(ConstantUI.CELL & sh.ToString & ConstantUI.ATTR_RSTROW & row.ToString & ConstantUI.MARK_SPLIT & row.ToString & ConstantUI.ATTR_RSTCOL & col.ToString & ConstantUI.MARK_SPLIT & col.ToString & "']")
-            ' A cell without a formula node blanks both outputs and returns. needCalcVal is not
-            ' assigned on this path.
+            ' A cell without a formula node blanks both outputs and returns. needCalcVal is set
+            ' to False on this path.
             If (cellNd Is Nothing) Then
                 origR = ""
                 origC = ""
+                needCalcVal = False
                 Return
             End If
             ' The formula text and the parameter list sit two levels above the per-cell node.
@@ -499,7 +500,7 @@ Namespace ESWeb10.ESWeb10
                     End If
 
                     If (formulaIsMerged1) Then
-                        Dim lstCol As Integer = shtRows.Count - 1
+                        Dim lstCol As Integer = CType(shtRows(tpRow), ArrayList).Count - 1
                         If (tpCol > lstCol Or tpCol1 > lstCol) Then
                             tpCol = paramRNG.GetAttribute(ConstantUI.ATTR_RESULTCOLBEG)
                             tpCol1 = paramRNG.GetAttribute(ConstantUI.ATTR_RESULTCOLEND)
@@ -577,7 +578,7 @@ Namespace ESWeb10.ESWeb10
                             ElseIf formulaIsMerged Then
                                 paramVal = ConstantUI.RO_LFT & PubWeb.instead(paramVal, 2) & ConstantUI.RO_RT
                             End If
-                            If Not (dataTp = 3 And (cellHash.Item(ConstantUI.PARAM_VALUE) Or cellHash.Item(ConstantUI.PARAM_FORMULA)) > 0) Then
+                            If Not (dataTp = 3 AndAlso (cellHash.Item(ConstantUI.PARAM_VALUE) Or cellHash.Item(ConstantUI.PARAM_FORMULA)) > 0) Then
                                 ' Values are joined with MARK_PU, and the leading separator is
                                 ' removed after the loops.
                                 paramVals = paramVals & ConstantUI.MARK_PU & paramVal
@@ -1063,7 +1064,7 @@ Namespace ESWeb10.ESWeb10
                     End If
 
                     If mergedC Then
-                        maxCol = shtRows.Count - 1
+                        maxCol = CType(shtRows(rowBegin), ArrayList).Count - 1
                         If colBegin > maxCol OrElse colEnd > maxCol Then
                             colBegin = paramRng.GetAttribute(ConstantUI.ATTR_RESULTCOLBEG)
                             colEnd = paramRng.GetAttribute(ConstantUI.ATTR_RESULTCOLEND)
