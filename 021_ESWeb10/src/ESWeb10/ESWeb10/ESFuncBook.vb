@@ -385,9 +385,10 @@ Public Class EsFuncBook
                 ' Columns before colBegin are not sent. A column listed in sIdx is left out of the
                 ' row's index text, but its value is still sent.
                 For cIx = colBegin To cUbnd
-                    strT = CStr(ra(cIx, ix))
-                    If IsDBNull(strT) OrElse IsNothing(strT) Then
+                    If IsDBNull(ra(cIx, ix)) OrElse IsNothing(ra(cIx, ix)) Then
                         strT = ""
+                    Else
+                        strT = CStr(ra(cIx, ix))
                     End If
                     If Not pubfunc.f_itemExists(CStr(cIx), sIdx, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67472)) Then
                         pubfunc.f_appItemToList(strT, sIdx2, UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(67478), True)
@@ -1182,10 +1183,10 @@ lblEnd:
             sArr = manualApplyRules.Split(","c)
             For ix = 0 To sArr.Length - 1
                 sP = sArr(ix).Split("#"c)
-                ' An entry without '#' replaces whatever plain rule list has been built so far.
+                ' An entry without '#' is added to the plain rule list.
                 ' Entries with '#' need at least three parts because sP(2) is read.
                 If sP.Length = 1 Then
-                    strRuleDesc = sP(0)
+                    strRuleDesc = strRuleDesc & UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68600) & sP(0)
                     Continue For
                 End If
                 ' sP(2) is the rule kind. Kinds 0 and 9 go to the plain rule list; 1 to 7 and 11
