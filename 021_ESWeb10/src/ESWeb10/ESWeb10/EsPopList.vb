@@ -257,6 +257,7 @@ Partial Public Class EsPopList
 			If String.IsNullOrEmpty(strTmp) = False Then m_stdList.GrpSpec = strTmp
 
 			colNames = m_stdListRepo.ExecuteGrp(m_stdList, 0, 1, Nothing, "", "", m_thisBook.kk)
+			Using rsGrp As CLDBCommon.IESRecordset = colNames
 			If m_stdListRepo.ErrNumber <> 0 Then
 				m_err.CheckExecIsOk(m_stdListRepo, "")
 				Return Nothing
@@ -264,6 +265,7 @@ Partial Public Class EsPopList
 			' No list fields or no group rows returns Nothing and leaves m_grpData as it was.
 			If m_stdList.CountListFld = 0 OrElse colNames.rowCount = 0 Then Return Nothing
 
+			m_grpFldIdx = ""
 			For ptr = 0 To m_stdList.CountListFld - 1
 				If m_stdList.ListFld(ptr).IsGrp = True Then
 					m_grpFldIdx = IIf(m_grpFldIdx = "", ptr.ToString, m_grpFldIdx & "," & ptr.ToString)
@@ -309,6 +311,7 @@ Partial Public Class EsPopList
 				Next
 				colNames.MoveNext()
 			Next
+			End Using
 
 		ElseIf m_stdList.GrpType = ESBase.ESCONST.g_G_TreeGrp Then
 			Dim gtRowI As CESType_ListFld
@@ -558,6 +561,7 @@ Partial Public Class EsPopList
 
 			'一个二维数组，按下列顺序排列:列表数据和翻页信息
 			rsList = m_stdListRepo.Execute(m_stdList, rowTotal, pageSize, curPageNo, m_filterCond, Nothing, WrapSpec(spec), "", Nothing, m_thisBook.RtId, m_thisBook.kk, m_conn.localDBKey)
+			Using rsUse As CLDBCommon.IESRecordset = rsList
 			If rsList.fieldName(0) = "$" Then
 				nRemark = 1
 			Else
@@ -602,6 +606,7 @@ Partial Public Class EsPopList
 					End If
 				Next
 			End If
+			End Using
 		End If
 
 		If curPageNo > totalPages Then curPageNo = totalPages
@@ -721,6 +726,7 @@ Partial Public Class EsPopList
 
 BuildCond:
 		arrI = Split(strFilter, ";")
+		m_filterCond.CondList.Clear()
 		condItem = New CESType_DataFilterCondItem
 		If m_stdList.HasGrp Then
 			'检查过滤条件中是否包括所选择的分组字段
