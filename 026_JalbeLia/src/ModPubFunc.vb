@@ -95,7 +95,7 @@ Module ModPubFunc
 
 
         If fmt = 1 Then
-            strD = Format(Year(dt) & "-" & Month(dt) & "-" & DateAndTime.Day(dt), "yyyy-MM-dd")
+            strD = Format(dt, "yyyy-MM-dd")
         Else
             strD = Format(dt, "yyyy-MM-dd")
         End If

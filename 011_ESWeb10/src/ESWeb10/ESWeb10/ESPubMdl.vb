@@ -348,7 +348,7 @@ L0:
             Dim lHour, lMinutes, lSeconds1 As Integer
             Dim lDate As String
             If fmt = 1 Then
-                lDate = Format(CStr(Year(Originaldate)) & "-" & CStr(Month(Originaldate)) & "-" & CStr(Day(Originaldate)), "yyyy-MM-dd")
+                lDate = Format(Originaldate, "yyyy-MM-dd")
             Else
                 lDate = Format(Originaldate, "yyyy-MM-dd")
             End If

@@ -30,7 +30,7 @@ Partial Public Class EsPubFunc
         Dim str As String, d As Date
         d = DateAdd(DateInterval.Day, intPart - 1, #1/1/1900#)
         If fmt = 1 Then
-            str = Format(Year(d) & "年" & Month(d) & "月" & Day(d), "yyyy/M/d")
+            str = Format(d, "yyyy/M/d")
         Else
             str = Format(d, "yyyy年M月d日")
         End If
@@ -45,7 +45,7 @@ Partial Public Class EsPubFunc
         ' hours; that becomes 0 hours on the next day.
         If hCnt = 24 Then
             hCnt = 0
-            str = Format(CDate(str).AddDays(1), "yyyy年M月d日")
+            If fmt = 1 Then str = Format(d.AddDays(1), "yyyy/M/d") Else str = Format(d.AddDays(1), "yyyy年M月d日")
         End If
 
 
@@ -68,7 +68,7 @@ Partial Public Class EsPubFunc
 
         result = Trim(result)
         If Len(result) = 0 Then Return ""
-        If Left(result, 1) = "'" And Right(result, 1) = "'" Then
+        If Len(result) > 1 And Left(result, 1) = "'" And Right(result, 1) = "'" Then
             result = Mid(result, 2, Len(result) - 2)
         End If
         If IsNumeric(result) Then
