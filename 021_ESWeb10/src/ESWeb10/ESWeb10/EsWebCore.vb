@@ -267,7 +267,7 @@ Partial Public Class EsWebCore
             Dim sSql As String = ""
             Dim oTables As ESRtTables = New ESRtTables
             Dim repTab As ESRtTableRepo = New ESRtTableRepo
-            repTab.GetAll_Local(thisBook.RtId, thisConn.localDba)
+            oTables = repTab.GetAll_Local(thisBook.RtId, thisConn.localDba)
             Dim c As Integer = oTables.Count
             Dim t As Integer
             For t = 0 To c - 1
@@ -282,10 +282,9 @@ Partial Public Class EsWebCore
                 End If
             Next
             Call ClearFieldLocks(sSql, thisBook.kk, thisConn.localDba)
+            thisConn.localDba.CommitTrans()
         Catch localex As Exception
             thisConn.localDba.RollbackTrans()
-        Finally
-            thisConn.localDba.CommitTrans()
         End Try
     End Sub
 #End If
