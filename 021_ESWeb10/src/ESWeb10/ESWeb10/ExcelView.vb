@@ -76,7 +76,7 @@ Partial Public Class ExcelView
         Else
             imgevent = "<img id=""" & mRm.GetString(MultiLang.lanID_pic) & """ src=""" & System.Web.HttpUtility.HtmlAttributeEncode(url) & """ onclick=""OnBntClickOttAfRead(7,this)"">"
         End If
-        div = "<div class=""divwordimagin"">"
+        div = "<div class=""divwordimagin"" style="""
         strWidth = ""
         If oCell.ContainsKey(ProNames.kdataInputFieldID) = False Then
             If arrT(0)(c).ContainsKey("int19184") Then
@@ -260,7 +260,7 @@ Partial Public Class ExcelView
         blank = If(PubWeb.getProp(oCell, ProNames.kformLinkKind, 0) = 1, True, False)
         Dim sHref As String
         sHref = "<a href="""
-        If blank Then sHref &= "javascript:OnBntClickOttAfRead(3,this) """
+        If blank Then sHref = "<a onclick=""OnBntClickOttAfRead(3,this)"" href="""
         Dim ur As String
         ur = oCell.Item(ProNames.kvalue)
         If System.Configuration.ConfigurationManager.AppSettings("CreamFileServerKind") Is Nothing OrElse System.Configuration.ConfigurationManager.AppSettings("CreamFileServerKind") = "smb" Then
@@ -268,7 +268,7 @@ Partial Public Class ExcelView
         Else
             sHref &= System.Web.HttpUtility.HtmlAttributeEncode(ur)
         End If
-        If blank Then sHref &= """"
+        sHref &= """"
         sHref = sHref & ">"
         sHref = sHref & ("<span>" & System.Web.HttpUtility.HtmlEncode(ur) & "</span>")
         If Not blank Then sHref &= "&nbsp;"
@@ -327,7 +327,7 @@ Partial Public Class ExcelView
         TmpValue = System.Web.HttpUtility.HtmlEncode(TmpValue).Replace(Chr(10), "<br>") _
         .Replace(" ", "&nbsp;").Replace(vbTab, "&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;")
         If oCell.ContainsKey(ProNames.kdataInputFieldID) Then
-            TmpValue = "<span " & "parentstyle=""myTxt"" " & MakeIdAttr(oCell) & " " & oCell.Item(ProNames.kdataInputFieldID) & """ rowid= """ & r & """ cellid=""" & c & """ kk=""" & kk & """=""" & TmpValue & """></span>"
+            TmpValue = "<span " & "parentstyle=""myTxt"" " & MakeIdAttr(oCell) & " id=""" & oCell.Item(ProNames.kdataInputFieldID) & """ rowid= """ & r & """ cellid=""" & c & """ kk=""" & kk & """ value=""" & TmpValue & """></span>"
         Else
             If stdWriteKind Then
                 Dim strSpan As String, myTxt As String = ""
@@ -342,13 +342,13 @@ Partial Public Class ExcelView
                         myTxt = myTxt & "<span class=""mySpan " & strSpan & """ >"
                     End If
                 Else
-                    myTxt = "<div class=""myTxt " & PubWeb.GetCssClsHeightName(rowsNotstd(r)) & " "
+                    myTxt = "<div class=""myTxt " & PubWeb.GetCssClsHeightName(If(rowsNotstd.ContainsKey(r), rowsNotstd(r), stdHeight)) & " "
                     If strSpan.Length > 0 Then
                         myTxt = myTxt & strSpan
                     End If
                     myTxt &= """>"
                 End If
-                TmpValue = "<div scope=""td"" " & myTxt & ">" & TmpValue & "</div>"
+                TmpValue = "<div scope=""td"">" & myTxt & TmpValue & If(oCell.ContainsKey(ProNames.krowspan) AndAlso strSpan.Length > 0, "</span>", "") & "</div></div>"
             End If
         End If
         Return TmpValue
@@ -366,7 +366,7 @@ Partial Public Class ExcelView
         path = objESM.picToLocal(sPicNo, picOrLink)
         If objESM.ErrNumber Then Throw New Exception("调用对象報错！错号：" & objESM.ErrNumber & vbCrLf & objESM.ErrDescription())
         If Not String.IsNullOrEmpty(path) Then  'Path=driver:\clouddisk\localdbKey\tmp\storepic\picNo.gif
-            sLocalPicPath = Mid(path, InStrRev(path, "tmp\") + 1)
+            sLocalPicPath = Mid(path, InStrRev(path, "tmp\") + Len("tmp\"))
             sLocalPicPath = "tmp/" & sLocalPicPath '得到：tmp/storepic/picNo.gif
         End If
         Return sLocalPicPath
