@@ -9,7 +9,7 @@ Imports GardaLia
 
 Namespace ESWeb10.ESWeb10
 Public Class IESWebCore
-    Private Shared instance As IESWebCore
+    <ThreadStatic> Private Shared instance As IESWebCore
 
     Private m_err As New ESDm.CesError
     Public ReadOnly Property err As ESDm.ICesError
@@ -19,8 +19,8 @@ Public Class IESWebCore
     End Property
 
     ''' <summary>
-    ''' Created on first call and kept in a Shared field, so every caller uses one instance and err
-    ''' reports the last error set by any of them.
+    ''' Created on first call per thread and kept in a thread-static field, so callers on one thread
+    ''' use one instance and err reports the last error set on that thread.
     ''' </summary>
     Public Shared Function GetInstance() As IESWebCore
         If instance Is Nothing Then instance = New IESWebCore
