@@ -180,6 +180,7 @@ Namespace ESWeb10.ESWeb10
             Dim key As String
             Dim ki As Integer
 
+            source = source.Trim()
             If source.StartsWith("[") Then
                 isAy = True
                 res = New ArrayList

@@ -105,7 +105,7 @@ Partial Public Class JsonTools
 
 
         ' Only these type names are enumerated. Any other value is written with ToString.
-        If typeName = "arraylist" Or typeName = "object[]" Or typeName = "string()" Then
+        If typeName = "arraylist" Or typeName = "object[]" Or typeName = "string[]" Or typeName = "hashtable" Then
             enu = arr.GetEnumerator
         Else
             Return arr.ToString
@@ -141,7 +141,7 @@ Partial Public Class JsonTools
             If v.GetType.Name.ToLower = "arraylist" Or v.GetType().Name.ToLower() = "hashtable" Or v.GetType().Name.ToLower() = "object[]" Then
                 sb.Append(toJson(v, needESC))
             Else
-                If v.GetType().Name.ToLower() = "datatype" Then
+                If v.GetType().Name.ToLower() = "boolean" Then
                     If CBool(v) Then
                         str = "true"
                     Else
@@ -226,6 +226,7 @@ Partial Public Class JsonTools
         Dim divPos As Integer
         Dim key As String, value As String, subValue As String
 
+        source = source.Trim()
         If source.StartsWith("[") = True Then  '数组格式的JSON数据
             bl_Array = True
             oTemp = New ArrayList
