@@ -41,10 +41,10 @@ Namespace ESWeb10.ESWeb10
         Public Const cstSplitInV As String = "#####"
         ''' <summary>
         ''' Shared "ids|names" pair of rule-instance rules queued by field triggers. It is Shared
-        ''' because the Shared Rule_TriggerRule writes it.
+        ''' per thread because the Shared Rule_TriggerRule writes it.
         ''' </summary>
-        Private Shared m_sRuleInsDetailsWaiting As String
-        Private Shared m_oRuleInsDetails As cRuleInsDetails
+        <ThreadStatic()> Private Shared m_sRuleInsDetailsWaiting As String
+        <ThreadStatic()> Private Shared m_oRuleInsDetails As cRuleInsDetails
 
 
         Public Sub New()
@@ -86,8 +86,8 @@ Namespace ESWeb10.ESWeb10
             moBaseBook = basebook
             m_oTabs = moBaseBook.Tables
             moDebug = moBaseBook.moDebug
-            ' m_oRuleInsDetails is Shared, so this replaces the details that Rule_TriggerRule
-            ' reads, for every Rules instance.
+            ' m_oRuleInsDetails is Shared per thread, so this replaces the details that
+            ' Rule_TriggerRule reads, for every Rules instance on this thread.
             m_oRuleInsDetails = moBaseBook.RuleInsDetails
 
         End Sub
@@ -409,8 +409,12 @@ skipTheRule:
             If oRules.Count = 0 Then
                 sNoExistRuleNames = ruleNames
             ElseIf oRules.Count <> cntRules Then
+                Dim fetchedNames As String = ""
+                For i = 0 To oRules.Count - 1
+                    Call pubfunc.f_appItemToList(oRules(i).RuleName, fetchedNames, ",", True)
+                Next
                 For i = 0 To cntRules - 1
-                    If Not Pubfunc.f_itemExists(oRules(i).RuleName, ruleNames, ",") Then Call pubfunc.f_appItemToList(tRuleNames(i), sNoExistRuleNames, ",", True)
+                    If Not Pubfunc.f_itemExists(tRuleNames(i), fetchedNames, ",") Then Call pubfunc.f_appItemToList(tRuleNames(i), sNoExistRuleNames, ",", True)
                 Next
             End If
             If Len(sNoExistRuleNames) > 0 Then

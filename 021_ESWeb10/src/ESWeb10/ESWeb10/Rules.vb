@@ -45,13 +45,13 @@ Public Class Rules
     ''' g_s_rule 用于记录映射值，先保存，后exec规则,exec后及时清空
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared g_s_rule As String
+    <ThreadStatic()> Private Shared g_s_rule As String
 
     ''' <summary>
-    ''' Shared, so every Rules instance sees the details of the book passed to the most recent
-    ''' SetBaseBook. The Shared AppendTriggerRules reads it from there.
+    ''' Shared per thread, so every Rules instance on a thread sees the details of the book passed
+    ''' to the most recent SetBaseBook on that thread. The Shared AppendTriggerRules reads it from there.
     ''' </summary>
-    Private Shared _RuleInsDetails As cRuleInsDetails
+    <ThreadStatic()> Private Shared _RuleInsDetails As cRuleInsDetails
 
     Public Sub New()
         chgRecalcFlds = ""
@@ -421,8 +421,12 @@ NextRule:
             nName = ruleNames
         Else
             If rules2.Count <> nameCount Then
+                Dim fetchedNames As String = ""
+                For i = 0 To rules2.Count - 1
+                    Call PubWeb.f_appItemToList(rules2(i).RuleName, fetchedNames, ESConst.cstMESepa, True)
+                Next
                 For i = 0 To nameCount - 1
-                    If Not Pubfunc.f_itemExists(rules2(i).RuleName, ruleNames, ESConst.cstMESepa) Then
+                    If Not Pubfunc.f_itemExists(strNames(i), fetchedNames, ESConst.cstMESepa) Then
                         Call PubWeb.f_appItemToList(strNames(i), nName, ESConst.cstMESepa, True)
 
                     End If
@@ -681,7 +685,7 @@ NextRule:
                     If Not String.IsNullOrEmpty(ids) Then
                         ' Each field with matching rule details overwrites g_s_rule, so only the
                         ' last such field's rules survive until Rule_Apply runs them. g_s_rule is
-                        ' Shared across all instances.
+                        ' shared across all instances on the same thread.
                         g_s_rule = ids & ESConst.cstSplitInV & names
                     End If
                 End If
@@ -721,7 +725,7 @@ NextRule:
         Dim bRet As Boolean
         Dim rst As String = ""
         ' Only the top-left cell of rng is looked up.
-        If setWorkingCell(s, r1, c1, r1, c1, rCS, rst) AndAlso t.Item(cstTab & rCS) IsNot Nothing Then
+        If setWorkingCell(s, r1, c1, r1, c1, rCS, rst) AndAlso t.Item("f" & CStr(rCS)) IsNot Nothing Then
             bRet = True
         End If
         Return bRet
