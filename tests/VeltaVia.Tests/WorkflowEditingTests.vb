@@ -142,4 +142,31 @@ Public Class WorkflowEditingTests
         Assert.Equal("S_1,S_2,S_3 / S_1(L_1),S_2(L_1)", shapes)
         Assert.Equal("L_1", lines)
     End Sub
+
+    ''' <summary>A task's roles (frmDgn_wfTaskAuth): a stored role that the role list no longer holds, listed after one
+    ''' that it does, shows no name, and OK names the task's job by the listed role alone.</summary>
+    <Fact>
+    Public Sub TaskRoleNoLongerListedShowsNoName()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim roleRepo As New ESFramework.Core.ESRoleRepo()
+        roleRepo.Connect(st, "", "")
+        Dim clerks As New ES9CsV2.ESRole With {.Name = db.Unique("Clerks")}
+        Assert.True(roleRepo.Save(clerks), roleRepo.ErrDescription)
+        Dim roles As New cWftRoles()
+        roles.Add(New CESType_wftRole With {.RoleId = clerks.Id})
+        roles.Add(New CESType_wftRole With {.RoleId = 987654321})
+        Dim dlg As New frmDgn_wfTaskAuth()
+        Dim names As New List(Of String), seen As New List(Of String), jobName As String = ""
+        DesignerDialogTests.Drive(dlg, Sub() dlg.ShowAndReturn(roles, jobName),
+              Sub()
+                  Dim grd As Ocx11.MyGrid = CType(dlg.Controls.Find("grd", True).Single(), Ocx11.MyGrid)
+                  For i As Integer = 0 To grd.RowCount - 1
+                      names.Add(grd.Text(i, 1))
+                  Next
+                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+              End Sub, seen)
+        Assert.True(seen.Count = 0, String.Join(" ## ", seen))
+        Assert.Equal({clerks.Name, ""}, names)
+        Assert.Equal(clerks.Name, jobName)
+    End Sub
 End Class
