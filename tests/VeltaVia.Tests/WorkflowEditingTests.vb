@@ -169,4 +169,28 @@ Public Class WorkflowEditingTests
         Assert.Equal({clerks.Name, ""}, names)
         Assert.Equal(clerks.Name, jobName)
     End Sub
+
+    ''' <summary>A joint task's dialog (frmDgn_wfJoint): OK with merging chosen and no field ticked is refused, and the
+    ''' dialog then cancelled leaves the task as it was (its name, no merging).</summary>
+    <Fact>
+    Public Sub RefusedJointTaskCancelledIsUnchanged()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim task As New cWfTask With {.RtId = tmp.RtId, .TType = cWfTask.JointTaskMode, .TName = "Merge"}
+        Dim dlg As New frmDgn_wfJoint()
+        Dim seen As New List(Of String)
+        Dim result As DialogResult
+        DesignerDialogTests.Drive(dlg, Sub() result = dlg.ShowAndReturn(task, False, "", True),
+              Sub()
+                  CType(dlg.Controls.Find("cboCond", True).Single(), Ocx11.MyCbo).ItemData = 1
+                  dlg.Controls.Find("txtTaskName", True).Single().Text = "Merge 2"
+                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                  CType(dlg.Controls.Find("cmdCancel", True).Single(), Button).PerformClick()
+              End Sub, seen)
+        Assert.Equal(DialogResult.Cancel, result)
+        Assert.Contains(ResourceControl.LoadResString(100100001), seen.Single())
+        Assert.Equal("Merge", task.TName)
+        Assert.False(task.IfJointData)
+    End Sub
 End Class
