@@ -1,4 +1,4 @@
-''' <summary>The run-time pop-ups of a case's cells, as the signed-in user.</summary>
+''' <summary>The run-time pop-ups of a case (its cells' pickers, saving it), as the signed-in user.</summary>
 <Collection("ES database")>
 Public Class PopupDialogTests
     Private ReadOnly db As EsDatabase
@@ -28,5 +28,20 @@ Public Class PopupDialogTests
         Assert.StartsWith(st.loginInfo.workDir, path)
         Assert.True(IO.File.Exists(path))
         Assert.Equal(IO.Path.GetFileName(path), name)
+    End Sub
+
+    ''' <summary>Saving a case at a workflow step (frmRun_CaseSave): each next step keeps the handler saved for its step,
+    ''' and OK hands back the step's id with its handler's.</summary>
+    <Fact>
+    Public Sub CaseSaveKeepsTheHandlerOfEachNextStep()
+        DocumentDialogTests.SignIn(db)
+        Dim nextWfts As String = "<Wfts><NextWft Tid=""7"" Name=""Review""/></Wfts>", users As String = "7&&34||Li"
+        Dim choice As Enum_ESCBase.CESEnum_SaveChoice, seen As New List(Of String)
+        Dim dlg As New frmRun_CaseSave()
+        DesignerDialogTests.Drive(dlg, Sub() dlg.ShowAndReturn("1", "Case", 3, nextWfts, False, "", 0, False, choice, False, users),
+                                  Sub() CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick(), seen)
+        Assert.True(seen.Count = 0, String.Join(" ## ", seen))
+        Assert.Equal(Enum_ESCBase.CESEnum_SaveChoice.eChoiceSave, choice)
+        Assert.Equal("7@34", nextWfts)
     End Sub
 End Class
