@@ -47,6 +47,23 @@ Public Class PrintDialogTests
     End Sub
 
     <Fact>
+    Public Sub PreviewRefusesARangeThatEndsBeforeItStarts()
+        Dim options As String = "unchanged"
+        Dim stayedOpen As Boolean
+        Dim result As DialogResult = Run(Sub(frm)
+                                             Ctl(Of RadioButton)(frm, "OptionRange_Page").Checked = True
+                                             Ctl(Of NumericUpDown)(frm, "TextRangeStart").Text = "9"
+                                             Ctl(Of NumericUpDown)(frm, "TextRangeEnd").Text = "4"
+                                             Ctl(Of Button)(frm, "cmdPreview").PerformClick()
+                                             stayedOpen = frm.Visible
+                                             Ctl(Of Button)(frm, "btnCnl").PerformClick()
+                                         End Sub, options)
+        Assert.True(stayedOpen)
+        Assert.Equal(DialogResult.Cancel, result)
+        Assert.Equal("unchanged", options)
+    End Sub
+
+    <Fact>
     Public Sub PrintPropertiesOfATemplateGoUnderOnePrintDefinition()
         Dim doc As New System.Xml.XmlDocument()
         doc.LoadXml("<PRINT/>")
