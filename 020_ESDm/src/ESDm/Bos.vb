@@ -156,7 +156,7 @@ Public MustInherit Class Bos(Of T)
     ''' the old item 1 moves to 2; the result must lie from 0 to Count - 1.
     ''' </summary>
     Public Function ChangeIndex(ByVal key As Object, ByVal moveStep As Integer) As Boolean
-        Dim idx As Integer
+        Dim idx As Integer = -1
         Try
             Me.m_err.Reset()
 
