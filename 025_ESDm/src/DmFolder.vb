@@ -221,8 +221,8 @@ Public Class DmFolder
     Public Function Save() As Boolean '增加或更新
         Try
             m_err.Reset()
-            ' m_bExistsDb is left unchanged here, so NewLogSave still sees the state from before
-            ' this save and picks the insert or update entry accordingly.
+            ' m_bExistsDb changes only after NewLogSave, so NewLogSave still sees the state from
+            ' before this save and picks the insert or update entry accordingly.
             If Not m_bExistsDb Then
                 'insert
                 If Not Add(m_oDba) Then Return False
@@ -235,6 +235,8 @@ Public Class DmFolder
                 Return False
             End If
             NewLogSave()
+            ' Reloading marks the folder as stored and reads the path fields that Add left empty.
+            GetOne(m_iFolderId)
             Return True
         Catch e As COMException
             m_err.SetError(e)
@@ -280,6 +282,8 @@ Public Class DmFolder
                 ret = False
                 dba = m_oDba
             End If
+            ' An empty path id would make the patterns below match every folder.
+            If String.IsNullOrEmpty(m_sPathId) AndAlso Not GetOne(m_iFolderId) Then Return False
 
             '检查是否有修改权限
             If Not CheckWriteAuth() Then Return False

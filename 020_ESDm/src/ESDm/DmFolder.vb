@@ -229,6 +229,9 @@ Public Class DmFolder
             ' The log is written only after a successful commit, when the folder id and path have
             ' values.
             SaveLogAfterSave() '增加日志
+            ' Reloading marks the folder as stored and reads the path fields that the insert left
+            ' empty.
+            GetOne(_folderId)
             Return True
         Catch ex As COMException
             m_err.SetError(ex)
@@ -271,6 +274,10 @@ Public Class DmFolder
             If (dba Is Nothing) Then
                 bNoTran = False
                 dba = m_oDba
+            End If
+            ' An empty path id would make the pattern below match every folder.
+            If String.IsNullOrEmpty(_pathId) AndAlso Not GetOne(_folderId) Then
+                Return False
             End If
             ' The current login user must hold delete rights on this folder before anything else
             ' is checked.
