@@ -69,4 +69,30 @@ Public Class RepositoryTests
         Assert.True(useAuth.r)
         Assert.False(useAuth.w)
     End Sub
+
+    <Fact>
+    Public Sub FolderSavedTwiceIsUpdatedAndDeletingItTakesOnlyItsOwnTree()
+        Dim st As CESTypeConnState = db.As(User())
+        Dim repo As DmRepository = NewRepository(st)
+        Dim keep As New DmFolder(st)
+        keep.Init(0, "Keep", repo.folderId)
+        Assert.True(keep.Save(), keep.ErrDescription)
+        Dim temp As New DmFolder(st)
+        temp.Init(0, "Temp", repo.folderId)
+        Assert.True(temp.Save(), temp.ErrDescription)
+        ' A rename saved on the same object updates the folder.
+        temp.folderName = "Renamed"
+        Assert.True(temp.Save(), temp.ErrDescription)
+        Dim read As New DmFolder(st)
+        Assert.True(read.GetOne(temp.folderId), read.ErrDescription)
+        Assert.Equal(repo.name & "\Renamed", read.pathName)
+
+        ' A folder known by its id only is deleted with its own tree, not with every folder.
+        Dim byId As New DmFolder(st)
+        byId.Init(temp.folderId)
+        Assert.True(byId.Delete(), byId.ErrDescription)
+        Assert.False(New DmFolder(st).GetOne(temp.folderId))
+        Assert.True(New DmFolder(st).GetOne(keep.folderId))
+        Assert.True(New DmFolder(st).GetOne(repo.folderId))
+    End Sub
 End Class
