@@ -95,4 +95,15 @@ Public Class RepositoryTests
         Assert.True(New DmFolder(st).GetOne(keep.folderId))
         Assert.True(New DmFolder(st).GetOne(repo.folderId))
     End Sub
+
+    <Fact>
+    Public Sub RepositorySavedAgainIsUpdated()
+        Dim st As CESTypeConnState = db.As(User())
+        Dim repo As DmRepository = NewRepository(st)
+        repo.name = db.Unique("Renamed")
+        Assert.True(repo.Save(), repo.ErrDescription)
+        Dim read As New DmRepository(st)
+        Assert.True(read.GetOne(repo.repositoryId), read.ErrDescription)
+        Assert.Equal(repo.name, read.name)
+    End Sub
 End Class
