@@ -106,4 +106,16 @@ Public Class RepositoryTests
         Assert.True(read.GetOne(repo.repositoryId), read.ErrDescription)
         Assert.Equal(repo.name, read.name)
     End Sub
+
+    <Fact>
+    Public Sub BackingUpAMissingRepositoryReportsItMissing()
+        Dim st As CESTypeConnState = db.As(User())
+        Dim repo As DmRepository = NewRepository(st)
+        Dim nfs As NfsWrapper = NfsWrapper.Instance()
+        ' As a repository connects it: the file server's password (ES_SysInfo) is not needed for the lookup.
+        nfs.Connect(st)
+        Assert.False(nfs.backRepository(repo.repositoryId + 100000, IO.Path.GetTempPath()))
+        Assert.Equal(20102, nfs.ErrNumber)
+    End Sub
+
 End Class
