@@ -118,4 +118,12 @@ Public Class RepositoryTests
         Assert.Equal(20102, nfs.ErrNumber)
     End Sub
 
+    <Fact>
+    Public Sub MovingAMissingKeyLeavesTheListAsItWas()
+        Dim folders As New DmFolders()
+        folders.Add(New DmFolder(1, "A"))
+        folders.Add(New DmFolder(2, "B"))
+        Assert.False(folders.ChangeIndex(3, 1))
+        Assert.Equal({1, 2}, folders.List.Select(Function(f) f.folderId).ToArray())
+    End Sub
 End Class
