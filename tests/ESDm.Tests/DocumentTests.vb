@@ -93,4 +93,21 @@ Public Class DocumentTests
         Assert.True(docs.FindAll(2, 1, "DOC_NAME", SortOrder.Ascending, rowCount, False), docs.ErrDescription)
         Assert.Equal(0, docs.Count)
     End Sub
+
+    <Fact>
+    Public Sub NewDocumentLinksItsFormUnderItsOwnRevision()
+        Dim st As CESTypeConnState = db.As(repos.User())
+        Dim repo As DmRepository = repos.NewRepository(st)
+        Dim work As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("ESDm.Tests.rc"))
+        IO.Directory.CreateDirectory(work)
+        Dim local As String = IO.Path.Combine(work, "form.txt")
+        IO.File.WriteAllText(local, "form")
+        Dim doc As New DmDoc(st)
+        doc.Init(0, 0, repo.repositoryId, repo.folderId, "Form", "form.txt")
+        Assert.True(doc.Add(local.Replace("/", "\"), False, "", "", "RC1", "RT1", CommonLib.CesEnum_DocMatch.EveryRevisionHasOneRc), doc.ErrDescription)
+        Dim rs As IESRecordset = db.Dba().ExecQuery("select REVISION from ES_DMDOC_RC where DOC_ID = " & doc.docId)
+        Assert.Equal(1, rs.rowCount)
+        Assert.Equal(1, rs.fieldsInt(0))
+    End Sub
+
 End Class
