@@ -110,4 +110,21 @@ Public Class DocumentTests
         Assert.Equal(1, rs.fieldsInt(0))
     End Sub
 
+    <Fact>
+    Public Sub CheckedOutFileWithoutExtensionIsFoundByItsLocalPath()
+        Dim st As CESTypeConnState = db.As(repos.User())
+        Dim repo As DmRepository = repos.NewRepository(st)
+        ' No dot anywhere in the local path.
+        Dim work As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("ESDmLocal"))
+        IO.Directory.CreateDirectory(work)
+        Dim local As String = IO.Path.Combine(work, "README")
+        IO.File.WriteAllText(local, "read me")
+        Dim doc As New DmDoc(st)
+        doc.Init(0, 0, repo.repositoryId, repo.folderId, "Readme", "README")
+        Assert.True(doc.Add(local.Replace("/", "\")), doc.ErrDescription)
+        Assert.True(doc.CheckOut(IO.Path.Combine(work, "out").Replace("/", "\")), doc.ErrDescription)
+        Dim found As New DmDoc(st)
+        Assert.True(found.getInfoLocal(doc.localPath), found.ErrDescription)
+        Assert.Equal(doc.docId, found.docId)
+    End Sub
 End Class
