@@ -41,4 +41,26 @@ Public Class BaseLineTests
         Assert.True(saved.DownLoad(blDir.Replace("/", "\")), saved.ErrDescription)
         Assert.Equal("one", IO.File.ReadAllText(IO.Path.Combine(blDir, repo.name, "b.txt")))
     End Sub
+
+    <Fact>
+    Public Sub DeletingAnotherRepositorysBaselineIsLoggedUnderThatRepository()
+        Dim u As ESUser = repos.User()
+        EsDatabase.Exec(db.Dba("ESSystem"), String.Format("insert into ES_SesLog (SesId, UserId, UserLogin, Computer, Ip) values ({0}, {0}, '{1}', 'pc1', '10.0.0.1')", u.Id, u.Login))
+        Dim st As CESTypeConnState = db.As(u)
+        st.loginInfo.sesId = CStr(u.Id)
+        Dim first As DmRepository = repos.NewRepository(st)
+        Dim second As DmRepository = repos.NewRepository(st)
+        Dim bl As New DmBaseLine(st)
+        bl.Init(0, second.repositoryId, "Release 1")
+        Assert.True(bl.CreateBaseLine(), bl.ErrDescription)
+
+        ' Deleted through an object of the first repository, as by its id.
+        Dim other As New DmBaseLine(st)
+        other.Init(0, first.repositoryId)
+        Assert.True(other.Delete(CInt(bl.Key)), other.ErrDescription)
+        Dim rs As IESRecordset = db.Dba().ExecQuery(String.Format("select REPOSITORY_ID from ES_DMLOG_DETAIL where OBJECT_ID = {0} and OBJECT_TYPE = {1} and OP_TYPE = {2}",
+            bl.Key, CInt(CESENUM_DMLOG_OBJTYPE.kObjIsBaseLine), CInt(CESENUM_DMLOG_OPTYPE.kDmLogOpDelete)))
+        Assert.Equal(1, rs.rowCount)
+        Assert.Equal(second.repositoryId, rs.fieldsInt(0))
+    End Sub
 End Class
