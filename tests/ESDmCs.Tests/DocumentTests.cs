@@ -85,6 +85,30 @@ namespace ESDmCs.Tests
         }
 
         [Fact]
+        public void FormsLinkedPerRevisionAreRecordedUnderTheRevisionTheyLinkTo()
+        {
+            CESTypeConnState st = db.As(repos.User());
+            ESDm repo = repos.NewRepository(st);
+            ESDmDocRepo docs = new ESDmDocRepo(st);
+            string work = Work(db, "ESDmCs.Tests.rc");
+            File.WriteAllText(Path.Combine(work, "form.txt"), "first");
+            ESDmDoc doc = new ESDmDoc { RepositoryId = repo.RepositoryId, FolderId = repo.FolderId, DocName = "form.txt", FilenameUser = "form.txt" };
+            Assert.True(docs.Add(doc, Path.Combine(work, "form.txt").Replace("/", "\\"), false, "", "", "RC1", "RT1",
+                CommonLib.CesEnum_DocMatch.EveryRevisionHasOneRc), docs.ErrDescription);
+            doc = docs.GetOne(doc.DocId, true);
+            Assert.True(docs.CheckOut(doc, Path.Combine(work, "out").Replace("/", "\\")), docs.ErrDescription);
+            doc = docs.GetOne(doc.DocId, true);
+            File.WriteAllText(doc.LocalPath.Replace("\\", "/"), "second");
+            Assert.True(docs.CheckIn(doc, doc.LocalPath, false, "", "RC2", "RT1", CommonLib.CesEnum_DocMatch.EveryRevisionHasOneRc), docs.ErrDescription);
+
+            IESRecordset rs = db.Dba().ExecQuery("select RC_ID, REVISION from ES_DMDOC_RC where DOC_ID = " + doc.DocId + " order by RC_ID");
+            Assert.Equal(2, rs.rowCount);
+            Assert.Equal(1, rs.get_fieldsInt("REVISION", 0));
+            rs.MoveNext();
+            Assert.Equal(2, rs.get_fieldsInt("REVISION", 0));
+        }
+
+        [Fact]
         public void DocumentsAreFoundByNameAPageAtATimeInFoldersTheUserMayRead()
         {
             ESUser owner = repos.User();
