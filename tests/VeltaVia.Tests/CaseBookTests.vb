@@ -1,0 +1,45 @@
+Imports System.Reflection
+Imports System.Xml
+
+''' <summary>
+''' The case book's rules on its local tables and on its print XML (XlCaseBook). A book gets its own local SQLite file
+''' through XlBook.Init, as the facade's RegNewBook gives it one; no cell operator is handed in, so only what runs
+''' without the sheet is driven here.
+''' </summary>
+Public Class CaseBookTests
+    Private Shared Function NewBook(kk As String) As XlCaseBook
+        Dim book As New XlCaseBook()
+        book.Init("casebook-" & Guid.NewGuid().ToString("N"), Nothing)
+        book.KK = kk
+        Return book
+    End Function
+
+    Private Shared Function LocalDb(book As XlCaseBook) As IDBAccessor
+        Return CType(GetType(XlBook).GetField("m_oDbaLocal", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(book), IDBAccessor)
+    End Function
+
+    Private Shared Sub Exec(db As IDBAccessor, sql As String)
+        Assert.True(db.ExecSql(sql), db.errDescription)
+    End Sub
+
+    ''' <summary>Calls one of the book's private steps; an error it raises comes out as itself.</summary>
+    Private Shared Function CallStep(book As XlCaseBook, name As String, ParamArray args() As Object) As Object
+        Try
+            Return GetType(XlCaseBook).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(book, args)
+        Catch ex As TargetInvocationException
+            Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+            Throw
+        End Try
+    End Function
+
+    ''' <summary>A picture value that three records share is copied twice, so each record has a row of its own (DumpPic).</summary>
+    <Fact>
+    Public Sub SharedPictureGetsOneCopyPerExtraRecord()
+        Dim book = NewBook("K1")
+        Dim db = LocalDb(book)
+        Exec(db, "create table cam2 (ChK1_c7img varchar(50), ChK1_c7no varchar(50))")
+        Exec(db, "insert into cam2 values ('img-1', 'N1')")
+        CallStep(book, "DumpPic", New XlField With {.fldId = 7, .BaseType = CESEnum_BaseType.cePic}, "N1", 2)
+        Assert.Equal(3L, CLng(db.ExecQuery("select count(*) from cam2 where ChK1_c7no = 'N1'").fields(0)))
+    End Sub
+End Class
