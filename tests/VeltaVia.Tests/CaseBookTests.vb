@@ -42,4 +42,19 @@ Public Class CaseBookTests
         CallStep(book, "DumpPic", New XlField With {.fldId = 7, .BaseType = CESEnum_BaseType.cePic}, "N1", 2)
         Assert.Equal(3L, CLng(db.ExecQuery("select count(*) from cam2 where ChK1_c7no = 'N1'").fields(0)))
     End Sub
+
+    ''' <summary>A cross table's rows come with their row number first and their column number second, as the fill reads
+    ''' them (ShowData_getRs for ShowData_match).</summary>
+    <Fact>
+    Public Sub CrossTableRowsLeadWithRowThenColumn()
+        Dim book = NewBook("K1")
+        Dim db = LocalDb(book)
+        Exec(db, "create table ESTAB_5 (card varchar(50), fldRn int, fldCn int, f1 varchar(50))")
+        Exec(db, "insert into ESTAB_5 values ('K1', 3, 2, 'a')")
+        Dim t As New XlTable With {.LocalName = "ESTAB_5", .Style = CESEnum_TabStyle.cross, .FldsList = "f1"}
+        Dim rs = CType(CallStep(book, "ShowData_getRs", t, "f1", False, True, 0, 0, ""), IESRecordset)
+        Dim rows = CType(rs.GetRows(), Object(,))
+        Assert.Equal(3, CInt(rows(0, 0)))
+        Assert.Equal(2, CInt(rows(1, 0)))
+    End Sub
 End Class
