@@ -57,4 +57,18 @@ Public Class CaseBookTests
         Assert.Equal(3, CInt(rows(0, 0)))
         Assert.Equal(2, CInt(rows(1, 0)))
     End Sub
+
+    ''' <summary>Rows may not be deleted where a by-column table's field lies inside the deleted block (CanDeleteRC).</summary>
+    <Fact>
+    Public Sub DeletingRowsAroundAByColumnFieldIsRefused()
+        Dim book = NewBook("K1")
+        Dim t As New XlTable With {.LocalName = "ESTAB_1", .TabName = "Items", .Style = CESEnum_TabStyle.byCol, .SheetId = 1}
+        Dim f As New XlField With {.LocalName = "f1", .Rng = New XlRng()}
+        f.Rng.SetRng(5, 2, 5, 9, 1)
+        t.AddFld(f)
+        book.XlTables.Add(t)
+        ' Rows 3 to 7 hold the field's row 5 in their middle; rows 6 and 7 miss it.
+        Assert.ThrowsAny(Of Exception)(Sub() CallStep(book, "CanDeleteRC", CESEnum_TabStyle.byRow, 1, 3, 5))
+        CallStep(book, "CanDeleteRC", CESEnum_TabStyle.byRow, 1, 6, 2)
+    End Sub
 End Class
