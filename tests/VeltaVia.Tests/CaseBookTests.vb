@@ -71,4 +71,16 @@ Public Class CaseBookTests
         Assert.ThrowsAny(Of Exception)(Sub() CallStep(book, "CanDeleteRC", CESEnum_TabStyle.byRow, 1, 3, 5))
         CallStep(book, "CanDeleteRC", CESEnum_TabStyle.byRow, 1, 6, 2)
     End Sub
+
+    ''' <summary>Deleting the rows after row 4 keeps the print entry that stands on row 4 (ExpandTable0_cs).</summary>
+    <Fact>
+    Public Sub DeletingRowsKeepsTheEntryOnTheRowBefore()
+        Dim book = NewBook("K1")
+        Dim doc As New XmlDocument()
+        doc.LoadXml("<css><cs r=""4"" r_Type=""r""/><cs r=""5"" r_Type=""r""/></css>")
+        CallStep(book, "ExpandTable0_cs", doc.DocumentElement, "r", "", 4, -2, Nothing)
+        Dim kept = doc.SelectNodes("//cs")
+        Assert.Equal(1, kept.Count)
+        Assert.Equal("4", CType(kept(0), XmlElement).GetAttribute("r"))
+    End Sub
 End Class
