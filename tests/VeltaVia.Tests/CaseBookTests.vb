@@ -83,4 +83,16 @@ Public Class CaseBookTests
         Assert.Equal(1, kept.Count)
         Assert.Equal("4", CType(kept(0), XmlElement).GetAttribute("r"))
     End Sub
+
+    ''' <summary>A sheet's print template keeps only that sheet's layout (Print_cutSheet).</summary>
+    <Fact>
+    Public Sub PrintTemplateKeepsTheSheetsOwnLayout()
+        Dim book = NewBook("K1")
+        Dim doc As New XmlDocument()
+        doc.LoadXml("<tp><SHEET sh=""1"" tpshidx=""1""/><SHEET sh=""2"" tpshidx=""2""/></tp>")
+        CallStep(book, "Print_cutSheet", doc.DocumentElement, 1)
+        Dim kept = doc.SelectNodes("/tp/SHEET")
+        Assert.Equal(1, kept.Count)
+        Assert.Equal("1", CType(kept(0), XmlElement).GetAttribute("tpshidx"))
+    End Sub
 End Class
