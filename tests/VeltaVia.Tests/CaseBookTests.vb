@@ -95,4 +95,12 @@ Public Class CaseBookTests
         Assert.Equal(1, kept.Count)
         Assert.Equal("1", CType(kept(0), XmlElement).GetAttribute("tpshidx"))
     End Sub
+
+    ''' <summary>An old prompt setting with status 1 and neither colour nor font formats nothing and raises nothing
+    ''' (SetWorkSectionPromptStyle_).</summary>
+    <Fact>
+    Public Sub PlainOldPromptSettingFormatsNothing()
+        Dim book = NewBook("K1")
+        CallStep(book, "SetWorkSectionPromptStyle_", "", "1,0,0", "")
+    End Sub
 End Class
