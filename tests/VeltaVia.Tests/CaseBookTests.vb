@@ -103,4 +103,22 @@ Public Class CaseBookTests
         Dim book = NewBook("K1")
         CallStep(book, "SetWorkSectionPromptStyle_", "", "1,0,0", "")
     End Sub
+
+    ''' <summary>A table whose name begins another listed table's name is not taken for it: its local rows are not
+    ''' rewritten before the barcodes are made (CreBarcodeByBindChg).</summary>
+    <Fact>
+    Public Sub BarcodeTablesMatchWholeNamesOnly()
+        Dim book = NewBook("K1")
+        Dim db = LocalDb(book)
+        Exec(db, "create table ESTAB_1 (kk varchar(50), f1 varchar(50))")
+        Exec(db, "insert into ESTAB_1 values ('K1', 'kept')")
+        Dim t As New XlTable With {.LocalName = "ESTAB_1", .Style = CESEnum_TabStyle.byRow, .SheetId = 1}
+        Dim f As New XlField With {.LocalName = "f1", .Rng = New XlRng()}
+        f.Rng.SetRng(3, 1, 4, 1, 1)
+        t.AddFld(f)
+        book.XlTables.Add(t)
+        ' Only ESTAB_12 is listed. Making its barcodes stops at the core's cESM, which no test opens.
+        Assert.ThrowsAny(Of Exception)(Sub() CallStep(book, "CreBarcodeByBindChg", "ESTAB_12" & vbTab & "f1", "ESTAB_12", False, Nothing))
+        Assert.Equal(1L, CLng(db.ExecQuery("select count(*) from ESTAB_1 where kk = 'K1'").fields(0)))
+    End Sub
 End Class
