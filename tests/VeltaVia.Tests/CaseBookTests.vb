@@ -121,4 +121,16 @@ Public Class CaseBookTests
         Assert.ThrowsAny(Of Exception)(Sub() CallStep(book, "CreBarcodeByBindChg", "ESTAB_12" & vbTab & "f1", "ESTAB_12", False, Nothing))
         Assert.Equal(1L, CLng(db.ExecQuery("select count(*) from ESTAB_1 where kk = 'K1'").fields(0)))
     End Sub
+
+    ''' <summary>Rows inserted at a print table's origin shift the entries after the origin, never the origin's own
+    ''' (ExpandTable0's start, handed back in insertBase).</summary>
+    <Fact>
+    Public Sub InsertionAtTheOriginStartsAfterIt()
+        Dim book = NewBook("K1")
+        Dim doc As New XmlDocument()
+        doc.LoadXml("<tp><canvas><cell tabName=""T"" rBegin=""5""/></canvas><tab tabId=""1"" tabName=""T"" layoutType=""1"" rBegin=""5"" rEnd=""5"" rMax=""6""/></tp>")
+        Dim insertBase = 6
+        Assert.True(book.ExpandTable0(doc.DocumentElement, CType(doc.SelectSingleNode("/tp/tab"), XmlElement), Nothing, 1, "r", insertBase), book.ErrDescription)
+        Assert.Equal(6, insertBase)
+    End Sub
 End Class
