@@ -50,4 +50,18 @@ Public Class FormTests
         Assert.Matches("""isOk"":false.*""errMsg"":""不支持 .xlsb 文件""", m_site.Pages.Upload("RequestUrl/UpLoadImportExcel.aspx", "Orders.xlsb", "PK").Replace("\""", """"))
         Assert.Matches("""isOk"":false.*""errMsg"":""只能上传 Excel 文件", m_site.Pages.Upload("RequestUrl/UpLoadImportExcel.aspx", "Orders.txt", "Item").Replace("\""", """"))
     End Sub
+
+    ''' <summary>A form's fill data comes as JSON (JsonTools.JSONto, as RequestUrl/GetPicFile.aspx reads its data): a list after a
+    ''' key's colon and a space is read as a list, not as text.</summary>
+    <Fact>
+    Public Sub FillDataWithASpaceBeforeANestedListIsReadAsAList()
+        Dim data As Hashtable = CType(Global.ESWeb10.ESWeb10.JsonTools.JSONto("{""rows"": [1,2]}"), Hashtable)
+        Assert.Equal(2, Assert.IsType(Of ArrayList)(data("rows")).Count)
+    End Sub
+
+    ''' <summary>A date cell's serial number becomes its date and time (EsPubFunc.F_NumToDate), in the format option 1 too.</summary>
+    <Fact>
+    Public Sub ASerialBecomesItsDateInFormatOptionOne()
+        Assert.Equal("2023-02-14 12:0:0", Global.ESWeb10.ESWeb10.EsPubFunc.F_NumToDate(44971.5, 1))
+    End Sub
 End Class
