@@ -18,4 +18,9 @@ Public Class DateCellTests
         Assert.Equal("", F_NumToDate("abc"))
         Assert.Equal("", F_NumToDate(-1))
     End Sub
+
+    <Fact>
+    Public Sub SerialBecomesItsDateInFormatOptionOne()
+        Assert.Equal("2023-02-14 12:0:0", F_NumToDate(44971.5, 1))
+    End Sub
 End Class
