@@ -64,4 +64,20 @@ Public Class FormTests
     Public Sub ASerialBecomesItsDateInFormatOptionOne()
         Assert.Equal("2023-02-14 12:0:0", Global.ESWeb10.ESWeb10.EsPubFunc.F_NumToDate(44971.5, 1))
     End Sub
+
+    ''' <summary>The web core's error (IESWebCore.err) stays with the request that met it: a query look-up that fails on one
+    ''' request's thread is not reported to a request on another thread.</summary>
+    <Fact>
+    Public Sub ACoreErrorOfOneRequestIsNotSeenByAnother()
+        Dim firstError As Integer = 0, otherError As Integer = -1
+        Dim first As New Threading.Thread(Sub()
+                                              Global.ESWeb10.ESWeb10.IESWebCore.GetInstance().GetQryIndexDesc(Nothing, 1)
+                                              firstError = Global.ESWeb10.ESWeb10.IESWebCore.GetInstance().err.ErrNumber
+                                          End Sub)
+        first.Start() : first.Join()
+        Dim other As New Threading.Thread(Sub() otherError = Global.ESWeb10.ESWeb10.IESWebCore.GetInstance().err.ErrNumber)
+        other.Start() : other.Join()
+        Assert.NotEqual(0, firstError)
+        Assert.Equal(0, otherError)
+    End Sub
 End Class
