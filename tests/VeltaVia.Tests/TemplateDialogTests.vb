@@ -189,4 +189,18 @@ Public Class TemplateDialogTests
         Assert.Equal(newName, copiedWf.PName)
         Assert.Equal("two steps", copiedWf.PDesc)
     End Sub
+
+    ''' <summary>Picking from the recently used templates: the caller's template is the row selected, wherever it stands
+    ''' in the recent list.</summary>
+    <Fact>
+    Public Sub RecentTemplateHandedInIsTheOneSelected()
+        Dim tmps As New cTmps()
+        tmps.Add("r1", New cTmp With {.RtId = "r1", .RtNo = "N1", .RtName = "First"})
+        tmps.Add("r2", New cTmp With {.RtId = "r2", .RtNo = "N2", .RtName = "Second"})
+        Dim dlg As New frmDgn_TmpSelect()
+        AddHandler dlg.Shown, Sub() Ok(dlg)
+        Dim rtId As String = "r1", rtName As String = ""
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmps, "r1,r2", rtId, rtName))
+        Assert.Equal("First", rtName)
+    End Sub
 End Class
