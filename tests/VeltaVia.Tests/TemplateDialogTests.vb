@@ -203,4 +203,24 @@ Public Class TemplateDialogTests
         Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmps, "r1,r2", rtId, rtName))
         Assert.Equal("First", rtName)
     End Sub
+
+    ''' <summary>A class's node in the template picker lists the templates of that class; with every template in a class,
+    ''' and none used recently, the tree holds "all" and the classes only.</summary>
+    <Fact>
+    Public Sub ClassNodeListsTheTemplatesOfItsClass()
+        Dim tmps As New cTmps()
+        tmps.Add("c1", New cTmp With {.RtId = "c1", .RtNo = "N1", .RtName = "Order", .ClassFullName = "Sales", .Path = "/p1/"})
+        Dim dlg As New frmDgn_TmpSelect()
+        Dim nodes As New List(Of String)
+        AddHandler dlg.Shown, Sub()
+                                  Dim tv As Ocx11.MyTree = CType(dlg.Controls.Find("tv", True).Single(), Ocx11.MyTree)
+                                  nodes.AddRange(tv.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+                                  tv.SelectedNode = tv.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "Sales")
+                                  Ok(dlg)
+                              End Sub
+        Dim rtId As String = "", rtName As String = ""
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmps, "", rtId, rtName))
+        Assert.Equal("c1", rtId)
+        Assert.Equal({"所有模板", "Sales"}, nodes.ToArray())
+    End Sub
 End Class
