@@ -223,4 +223,34 @@ Public Class TemplateDialogTests
         Assert.Equal("c1", rtId)
         Assert.Equal({"所有模板", "Sales"}, nodes.ToArray())
     End Sub
+
+    ''' <summary>The sheet protection's grid with its rows in another order, as a click on its header sorts them: the box
+    ''' ticked protects the sheet of its row.</summary>
+    <Fact>
+    Public Sub TickInAReorderedGridProtectsThatRowsSheet()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        For Each sheet As Integer In {1, 2}
+            EsDatabase.Exec(db.Dba(), "insert into ES_TmpSheet (RtId, SheetId, SheetNo, SheetName, IfProtect) values ('" &
+                            tmp.RtId & "', " & sheet & ", 'S" & sheet & "', 'Sheet" & sheet & "', 0)")
+        Next
+
+        Dim dlg As New frmDgn_TmpProtect()
+        AddHandler dlg.Shown, Sub()
+                                  Dim grd As Ocx11.MyGrid = CType(dlg.Controls.Find("grdProtect", True).Single(), Ocx11.MyGrid)
+                                  Dim sheet1 As DataGridViewRow = grd.Rows(0)
+                                  grd.Rows.RemoveAt(0)
+                                  grd.Rows.Add(sheet1)
+                                  grd.Rows(0).Cells(1).Value = True
+                                  Ok(dlg)
+                              End Sub
+        Dim protect As CESEnum_ProtectType = CESEnum_ProtectType.noProtect
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmp.RtId, protect))
+        Dim repo As New cTmpRepo()
+        repo.Connect(st, "", "")
+        Dim read As New cTmp With {.RtId = tmp.RtId}
+        Assert.True(repo.GetSheets(read), repo.ErrDescription)
+        Assert.Equal({False, True}, read.Sheets.Cast(Of cTmpSheet).OrderBy(Function(x) x.Id).Select(Function(x) x.IfProtect).ToArray())
+    End Sub
 End Class
