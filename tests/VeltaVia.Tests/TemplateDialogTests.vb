@@ -253,4 +253,28 @@ Public Class TemplateDialogTests
         Assert.True(repo.GetSheets(read), repo.ErrDescription)
         Assert.Equal({False, True}, read.Sheets.Cast(Of cTmpSheet).OrderBy(Function(x) x.Id).Select(Function(x) x.IfProtect).ToArray())
     End Sub
+
+    ''' <summary>Saving a template to a local file (CMControl's save choice, frmDgn_TmpSave): another file format gives the
+    ''' typed name its extension, also in a folder whose name holds a dot.</summary>
+    <Fact>
+    Public Sub OtherFormatGivesTheLocalFileItsExtension()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim dlg As New frmDgn_TmpSave()
+        AddHandler dlg.Shown, Sub()
+                                  CType(dlg.Controls.Find("chkSaveLocal", True).Single(), CheckBox).Checked = True
+                                  dlg.Controls.Find("txtFileName", True).Single().Text = "D:\v1.2\book"
+                                  CType(dlg.Controls.Find("cboXlFileFormat", True).Single(), Ocx11.MyCbo).ItemData = CESEnum_fileFormat.Xlsm
+                                  CType(dlg.Controls.Find("cmdSave", True).Single(), Button).PerformClick()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim shXml As String = "", saveLocal As Boolean, file As String = "", makeWeb As Boolean
+        Dim format As CESEnum_fileFormat = CESEnum_fileFormat.Xlsx, choice As Enum_ESCBase.CESEnum_SaveChoice
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmp.Name, False, 12, shXml, saveLocal, file, makeWeb, format, choice))
+        Assert.Empty(watch.Seen)
+        Assert.True(saveLocal)
+        Assert.Equal("D:\v1.2\book.xlsm", file)
+    End Sub
 End Class
