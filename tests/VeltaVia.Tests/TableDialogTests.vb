@@ -135,6 +135,50 @@ Public Class TableDialogTests
         Assert.Equal({"$B$4", "$B$2", "$B$3"}, saved.Fields.Cast(Of ESRtField).Select(Function(f) f.DataRng).ToArray())
     End Sub
 
+    ''' <summary>Deleting a new field in the table wizard (frmDgn_Table_1) makes the field above it current, so a second
+    ''' delete removes that one.</summary>
+    <Fact>
+    Public Sub DeletingAFieldMakesTheOneAboveCurrent()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim existing As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, existing)
+        Dim ddRepo As New ESDataDomainRepo()
+        ddRepo.Connect(st, "", "")
+        Dim text As New ESDataDomain With {.Name = db.Unique("Text"), .BaseType = CESEnum_BaseType.esBaseTypeString, .DataLen = 50}
+        Assert.True(ddRepo.Save(text), ddRepo.ErrDescription)
+        Dim cells As String = "<Cells SheetId=""1"" FirstCell=""$B$2""><Cell>" &
+            "<C Rng=""$B$2"" 第一列=""Alpha""/><C Rng=""$B$3"" 第一列=""Beta""/><C Rng=""$B$4"" 第一列=""Gamma""/></Cell></Cells>"
+        Dim tableName As String = db.Unique("es_tests_del")
+
+        Dim dlg As New frmDgn_Table_1()
+        Dim find = Function(name As String) dlg.Controls.Find(name, True).Single()
+        AddHandler dlg.Shown, Sub()
+                                  Dim nextBtn As Button = CType(find("cmdNext"), Button)
+                                  nextBtn.PerformClick()
+                                  find("txtTableName").Text = tableName
+                                  nextBtn.PerformClick()
+                                  Dim grd As Ocx11.MyGrid = CType(find("grd"), Ocx11.MyGrid)
+                                  ' Beta deleted, then the row made current: Alpha.
+                                  grd.SelectedRow(1)
+                                  CType(find("cmdDelete"), Button).PerformClick()
+                                  CType(find("cmdDelete"), Button).PerformClick()
+                                  ClickHeaderBox(grd)
+                                  CType(find("cboDataType"), Ocx11.MyCbo).Text = text.Name
+                                  CType(find("cmdSetDataType"), Button).PerformClick()
+                                  nextBtn.PerformClick()
+                                  nextBtn.PerformClick()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim rttId As Integer
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(tmp.RtId, tmp.Name, cells, True, 0, rttId))
+        Assert.Empty(watch.Seen)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim saved As ESRtTable = repo.GetAll(tmp.RtId, True, False, False).Item(tableName)
+        Assert.Equal({"Gamma"}, saved.Fields.Cast(Of ESRtField).Select(Function(f) f.Name).ToArray())
+    End Sub
+
     ''' <summary>A click on the check box of the grid's check column header, where its last paint put it.</summary>
     Friend Shared Sub ClickHeaderBox(grd As Ocx11.MyGrid)
         Dim header As DataGridViewColumnHeaderCell = grd.Columns(0).HeaderCell
