@@ -277,4 +277,28 @@ Public Class TemplateDialogTests
         Assert.True(saveLocal)
         Assert.Equal("D:\v1.2\book.xlsm", file)
     End Sub
+
+    ''' <summary>A new template (CMControl's new template dialog, frmDgn_TmpNew) in the default layout takes the format the
+    ''' caller asks for, also after the Excel layout was chosen and left again.</summary>
+    <Fact>
+    Public Sub NewTemplateInTheDefaultLayoutKeepsTheFormatAskedFor()
+        DocumentDialogTests.SignIn(db)
+        Dim name As String = db.Unique("New")
+        Dim dlg As New frmDgn_TmpNew()
+        AddHandler dlg.Shown, Sub()
+                                  CType(dlg.Controls.Find("optLayout1", True).Single(), RadioButton).Checked = True
+                                  CType(dlg.Controls.Find("optLayout0", True).Single(), RadioButton).Checked = True
+                                  dlg.Controls.Find("txtNo", True).Single().Text = name
+                                  dlg.Controls.Find("txtName", True).Single().Text = name
+                                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                                  If dlg.Visible Then dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim rtId As String = "", rtName As String = "", file As String = ""
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(rtId, rtName, file, CESEnum_fileFormat.Xlsx))
+        Assert.Empty(watch.Seen)
+        Dim repo As New cTmpRepo()
+        repo.Connect(gModule.g_newConnState, "", "")
+        Assert.Equal(CInt(CESEnum_fileFormat.Xlsx), repo.GetOne(rtId).FileFormat)
+    End Sub
 End Class
