@@ -301,4 +301,27 @@ Public Class TemplateDialogTests
         repo.Connect(gModule.g_newConnState, "", "")
         Assert.Equal(CInt(CESEnum_fileFormat.Xlsx), repo.GetOne(rtId).FileFormat)
     End Sub
+
+    ''' <summary>Editing a template class that can't be read (CMControl's class dialog, frmDgn_TmpClass): the error is shown
+    ''' and the dialog closes with Abort, so no save starts from its empty fields.</summary>
+    <Fact>
+    Public Sub UnreadableClassClosesItsDialogWithAbort()
+        DocumentDialogTests.SignIn(db)
+        Dim boxes As Integer
+        Dim ok As New Timer With {.Interval = 200}
+        AddHandler ok.Tick, Sub()
+                                For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                    boxes += 1
+                                    box.Close()
+                                Next
+                            End Sub
+        ok.Start()
+        Dim watch As New DialogWatch()
+        Dim classId As Integer = Integer.MaxValue, superId As Integer = 0, className As String = ""
+        Dim result As DialogResult = New frmDgn_TmpClass().ShowAndReturn(classId, superId, className)
+        ok.Stop()
+        Assert.Empty(watch.Seen)
+        Assert.Equal(1, boxes)
+        Assert.Equal(DialogResult.Abort, result)
+    End Sub
 End Class
