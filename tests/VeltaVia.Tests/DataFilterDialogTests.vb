@@ -31,6 +31,24 @@ Public Class DataFilterDialogTests
         Assert.Equal(1, saved.DataType)
     End Sub
 
+    ''' <summary>A name typed with spaces around it is saved as the repeat check reads it, trimmed.</summary>
+    <Fact>
+    Public Sub FilterNameIsSavedTrimmed()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim name As String = db.Unique("Late orders")
+        Dim filter As New CESType_DataFilter With {.UserId = st.loginInfo.userId, .RtId = db.Unique("rt"), .DataFilter = "<Filter/>"}
+        Dim dlg As New frmDat_SaveFilter()
+        AddHandler dlg.Shown, Sub()
+                                  dlg.Controls.Find("txtName", True).Single().Text = "  " & name & " "
+                                  CType(dlg.Controls.Find("cboType", True).Single(), Ocx11.MyCbo).ItemData = 1
+                                  CType(dlg.Controls.Find("btnOk", True).Single(), Button).PerformClick()
+                              End Sub
+        Assert.Equal(DialogResult.OK, dlg.ShowAndReturn(filter))
+        Dim repo As New cDataFilterRepo()
+        repo.Connect(st, "", "")
+        Assert.Equal(name, repo.GetAll(st.loginInfo.userId, filter.RtId).Item(0).FilterName)
+    End Sub
+
     ''' <summary>A condition made in the filter's conditions (uo_DataFilter on the template's tables, as frmDat_DataFilter
     ''' joins it): it comes out as the core's filter XML, which the template's tables resolve to their real names.</summary>
     <Fact>
