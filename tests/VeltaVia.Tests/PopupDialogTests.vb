@@ -44,4 +44,22 @@ Public Class PopupDialogTests
         Assert.Equal(Enum_ESCBase.CESEnum_SaveChoice.eChoiceSave, choice)
         Assert.Equal("7@34", nextWfts)
     End Sub
+
+    ''' <summary>The unit picker (FrmPub_SelectDept) opens while no user object is set: the unit administrators' own-branch
+    ''' check reads none.</summary>
+    <Fact>
+    Public Sub UnitPickerOpensWithNoUserSet()
+        DocumentDialogTests.SignIn(db)
+        gModule.goUser = Nothing
+        Dim dlg As New FrmPub_SelectDept()
+        Dim shown As Boolean
+        AddHandler dlg.Shown, Sub()
+                                  shown = True
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Assert.Equal(DialogResult.Cancel, dlg.ShowAndReturn("", ""))
+        Assert.Empty(watch.Seen)
+        Assert.True(shown)
+    End Sub
 End Class
