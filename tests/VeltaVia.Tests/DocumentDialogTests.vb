@@ -101,4 +101,49 @@ Public Class DocumentDialogTests
         Assert.Equal(3, CInt(docType))
         Assert.Equal("/opt/draw", command)
     End Sub
+
+    ''' <summary>A program whose icon file (sAppIcon) holds an image of the tree's icon size with fewer colours than an image
+    ''' of another size: the tree shows the image of its own size.</summary>
+    <Fact>
+    Public Sub ProgramsIconOfTheTreesSizeIsShown()
+        Dim dlg As New frmDm_SelectOpenApp()
+        Dim size As Integer = dlg.img.ImageSize.Width
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), db.Unique("draw") & ".ico")
+        IO.File.WriteAllBytes(file, Ico({size * 2, 32, Drawing.Color.Red.ToArgb()}, {size, 4, Drawing.Color.Blue.ToArgb()}))
+        Dim apps As String = "<Items><Item sAppName=""/opt/draw"" iAppType=""3"" iAppIsOpen=""1"" sAppIcon=""" & file & """/></Items>"
+        Dim shown As Drawing.Color
+        AddHandler dlg.Shown, Sub()
+                                  shown = CType(dlg.img.Images("icon0"), Drawing.Bitmap).GetPixel(size \ 2, size \ 2)
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        dlg.ShowAndReturn("plan.dwg", apps, CESEnum_CaxDocType.kCaxTypeUnknown, "")
+        Assert.Empty(watch.Seen)
+        Assert.Equal(Drawing.Color.Blue.ToArgb(), shown.ToArgb())
+    End Sub
+
+    ''' <summary>An .ico file of square images, each given as {size, the bit count its directory entry names, an ARGB colour
+    ''' filling it}; the pixels themselves are 32-bit.</summary>
+    Private Shared Function Ico(ParamArray images As Integer()()) As Byte()
+        Dim head As New IO.MemoryStream(), data As New IO.MemoryStream()
+        Dim w As New IO.BinaryWriter(head), d As New IO.BinaryWriter(data)
+        w.Write(CShort(0)) : w.Write(CShort(1)) : w.Write(CShort(images.Length))
+        For Each image As Integer() In images
+            Dim size As Integer = image(0), start As Long = data.Length
+            d.Write(40) : d.Write(size) : d.Write(size * 2) : d.Write(CShort(1)) : d.Write(CShort(32))
+            d.Write(New Byte(23) {})
+            For p As Integer = 1 To size * size
+                d.Write(image(2))
+            Next
+            d.Write(New Byte(((size + 31) \ 32) * 4 * size - 1) {})
+            w.Write(CByte(size)) : w.Write(CByte(size)) : w.Write(CByte(If(image(1) < 8, 1 << image(1), 0))) : w.Write(CByte(0))
+            w.Write(CShort(1)) : w.Write(CShort(image(1))) : w.Write(CInt(data.Length - start)) : w.Write(CInt(start))
+        Next
+        Dim offset As Integer = 6 + 16 * images.Length
+        Dim bytes As Byte() = head.ToArray()
+        For i As Integer = 0 To images.Length - 1
+            BitConverter.GetBytes(BitConverter.ToInt32(bytes, 6 + 16 * i + 12) + offset).CopyTo(bytes, 6 + 16 * i + 12)
+        Next
+        Return bytes.Concat(data.ToArray()).ToArray()
+    End Function
 End Class
