@@ -86,4 +86,74 @@ Public Class FieldStandardDialogTests
         Assert.Equal(stdId, saved.FldStdList.Item(0).StdId)
         Assert.Equal(CESEnum_StdType.stdDropdown, saved.StdType)
     End Sub
+
+    ''' <summary>A tree standard typed by hand (frmAdm_StdTree): a node added under another whose key (its parent's key and
+    ''' its text) is already a node's elsewhere, "B" under root "A" beside root "AB", is refused with a message.</summary>
+    <Fact>
+    Public Sub NodeWhoseKeyIsAnotherNodesIsRefused()
+        Dim boxes As Integer
+        Dim keys As List(Of String) = TreeKeys({"cmdAddNode", "cmdAddNode", "=rA", "cmdAddSon"}, {"A", "AB", "B"}, boxes)
+        Assert.Equal(1, boxes)
+        Assert.Equal({"rA", "rAB"}, keys)
+    End Sub
+
+    ''' <summary>Renaming a node renames the keys below it by their prefix only: under root "A" renamed "X", the node "rAx"
+    ''' (its text holds the old key) gets the key "rX" and its own text.</summary>
+    <Fact>
+    Public Sub RenamedNodesChildKeepsItsTextInItsKey()
+        Dim boxes As Integer
+        Dim keys As List(Of String) = TreeKeys({"cmdAddNode", "cmdAddSon", "=rA", "cmdUpdNode"}, {"A", "rAx", "X"}, boxes)
+        Assert.Equal(0, boxes)
+        Assert.Equal({"rX", "rXrAx"}, keys)
+    End Sub
+
+    ''' <summary>Opens a new tree standard and runs its steps: a button's name clicks it, "=key" selects that node. The text
+    ''' boxes the steps open are answered with texts in turn, the message boxes with OK (counted in boxes). Gives the nodes'
+    ''' keys, each root followed by its children.</summary>
+    Private Function TreeKeys(steps As String(), texts As String(), ByRef boxes As Integer) As List(Of String)
+        DocumentDialogTests.SignIn(db)
+        Dim dlg As New frmAdm_StdTree()
+        Dim answers As New Queue(Of String)(texts), answered As New HashSet(Of Form), keys As New List(Of String)
+        Dim messages As Integer
+        Dim onIdle As EventHandler =
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible AndAlso Not answered.Contains(x)).ToList()
+                    If TypeOf f Is FrmPubInput Then
+                        answered.Add(f)
+                        CType(f, FrmPubInput).txtInput.Text = answers.Dequeue()
+                        CType(f.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                    ElseIf f.GetType().Name = "MessageBoxForm" Then
+                        answered.Add(f)
+                        messages += 1
+                        f.DialogResult = DialogResult.OK
+                    End If
+                Next
+            End Sub
+        AddHandler dlg.Shown, Sub()
+                                  Dim tv As Ocx11.MyTree = CType(dlg.Controls.Find("tvValues", True).Single(), Ocx11.MyTree)
+                                  For Each [step] As String In steps
+                                      If [step].StartsWith("=") Then
+                                          tv.SelectedNode = tv.GetNode([step].Substring(1))
+                                      Else
+                                          CType(dlg.Controls.Find([step], True).Single(), Button).PerformClick()
+                                      End If
+                                  Next
+                                  For Each root As TreeNode In tv.Nodes
+                                      keys.Add(root.Name)
+                                      keys.AddRange(root.Nodes.Cast(Of TreeNode).Select(Function(n) n.Name))
+                                  Next
+                                  dlg.Close()
+                              End Sub
+        AddHandler Application.Idle, onIdle
+        Dim watch As New DialogWatch()
+        Try
+            dlg.ShowAndReturn("", 0)
+        Finally
+            RemoveHandler Application.Idle, onIdle
+        End Try
+        Assert.Empty(watch.Seen)
+        Assert.Empty(answers)
+        boxes = messages
+        Return keys
+    End Function
 End Class
