@@ -65,7 +65,7 @@ Public Class DesignerDialogTests
     ''' <summary>Runs act, which opens a message box and waits in it; once the box is up (Application.Idle on this thread:
     ''' the box's own loop has shown it and has nothing left to do) it is answered. Gives its caption, text and buttons,
     ''' or Nothing when act opened no box.</summary>
-    Private Shared Function AnswerBox(act As Action, answer As DialogResult) As String
+    Friend Shared Function AnswerBox(act As Action, answer As DialogResult) As String
         Dim seen As String = Nothing, thread As Threading.Thread = Threading.Thread.CurrentThread
         Dim onIdle As EventHandler =
             Sub()

@@ -21,6 +21,13 @@ Public Class DocumentDialogTests
 
     ''' <summary>Signs a new user in and gives a repository of theirs with one document checked out.</summary>
     Private Function CheckedOutDocument(ByRef work As String) As DmDoc
+        Dim doc As DmDoc = AddedDocument(work)
+        Assert.True(doc.CheckOut(IO.Path.Combine(work, "out").Replace("/", "\")), doc.ErrDescription)
+        Return doc
+    End Function
+
+    ''' <summary>Signs a new user in and gives a repository of theirs with one document added from the folder work.</summary>
+    Private Function AddedDocument(ByRef work As String) As DmDoc
         Dim st As CESTypeConnState = SignIn(db)
         IO.Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath("D:\dm"))
         Dim repo As New DmRepository(st)
@@ -33,7 +40,6 @@ Public Class DocumentDialogTests
         doc.Init(0, 0, repo.repositoryId, repo.folderId, "Spec", "spec.txt")
         Assert.True(doc.Add(IO.Path.Combine(work, "spec.txt").Replace("/", "\")), doc.ErrDescription)
         Assert.True(doc.GetOne(doc.docId), doc.ErrDescription)
-        Assert.True(doc.CheckOut(IO.Path.Combine(work, "out").Replace("/", "\")), doc.ErrDescription)
         Return doc
     End Function
 
@@ -73,6 +79,28 @@ Public Class DocumentDialogTests
         Dim copy As String = IO.Path.Combine(work, "copy")
         Assert.True(after.DownLoad(copy.Replace("/", "\"), False, True), after.ErrDescription)
         Assert.Equal("second", IO.File.ReadAllText(IO.Path.Combine(copy, "spec.txt")))
+    End Sub
+
+    ''' <summary>Checking out listed documents (frmDm_DmCheckOut) with every row unticked: the dialog says there is nothing to
+    ''' check out, and OK can be pressed again.</summary>
+    <Fact>
+    Public Sub CheckOutWithNoRowTickedLeavesOkUsable()
+        Dim work As String = Nothing
+        Dim doc As DmDoc = AddedDocument(work)
+        Assert.True(DMConst.g_oDmsetting.SetWorkDir(work), DMConst.g_oDmsetting.errDescription)
+        Dim dlg As New frmDm_DmCheckOut()
+        Dim said As String = Nothing, okEnabled As Boolean
+        AddHandler dlg.Shown, Sub()
+                                  dlg.grdDepend.Checked(0) = False
+                                  said = DesignerDialogTests.AnswerBox(Sub() dlg.btnOk.PerformClick(), DialogResult.OK)
+                                  okEnabled = dlg.btnOk.Enabled
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        dlg.ShowAndReturn(2, 0, CStr(doc.docId))
+        Assert.Empty(watch.Seen)
+        Assert.Contains("没有可检出的文档", said)
+        Assert.True(okEnabled)
     End Sub
 
     ''' <summary>Choosing the program to open a document with (frmDm_SelectOpenApp, on the file utility's list as DMCode
