@@ -103,6 +103,27 @@ Public Class DocumentDialogTests
         Assert.True(okEnabled)
     End Sub
 
+    ''' <summary>A repository's description (frmDm_DMRepositoryProp) at its 500 characters takes no more typed characters, while
+    ''' its name is short.</summary>
+    <Fact>
+    Public Sub RepositoryDescriptionTakesNoMoreThan500Characters()
+        Dim work As String = Nothing
+        Dim doc As DmDoc = AddedDocument(work)
+        Dim dlg As New frmDm_DMRepositoryProp()
+        Dim typed As Char
+        AddHandler dlg.Shown, Sub()
+                                  dlg.txtDMDesc.Text = New String("d"c, 500)
+                                  Dim key As New KeyPressEventArgs("x"c)
+                                  GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(dlg.txtDMDesc, {key})
+                                  typed = key.KeyChar
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        dlg.ShowAndReturn(doc.repositoryId, "")
+        Assert.Empty(watch.Seen)
+        Assert.Equal(Convert.ToChar(0), typed)
+    End Sub
+
     ''' <summary>Choosing the program to open a document with (frmDm_SelectOpenApp, on the file utility's list as DMCode
     ''' hands it on): the programs under the recommended and the other heading; the one picked gives its kind and command.</summary>
     <Fact>
