@@ -51,6 +51,39 @@ Public Class TableDialogTests
         Assert.Equal("What is ordered", saved.Prompt)
     End Sub
 
+    ''' <summary>Fingerprint input turned off on a field that compared fingerprints against a template table: the
+    ''' field is saved without it, and the template table's lists, on the page that went with it, are not asked for.</summary>
+    <Fact>
+    Public Sub FieldWithFingerprintInputTurnedOffIsSaved()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome() With {.UseFingerPrint = True}
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        table = tables.Item(table.Name)
+        Dim field As ESRtField = table.Fields.Item(0)
+        Dim ddRepo As New ESDataDomainRepo()
+        ddRepo.Connect(st, "", "")
+        Dim text As New ESDataDomain With {.Name = db.Unique("Text"), .BaseType = CESEnum_BaseType.esBaseTypeString, .DataLen = 50}
+        Assert.True(ddRepo.Save(text), ddRepo.ErrDescription)
+        field.DataType = text.Name
+        field.InputFingerPrint = True
+        field.FpTmpSource = 1
+
+        Dim dlg As New frmDgn_FldProp()
+        AddHandler dlg.Shown, Sub()
+                                  CType(dlg.Controls.Find("chkInputFinger", True).Single(), CheckBox).Checked = False
+                                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim result As DialogResult = dlg.ShowAndReturn(field, table, tables, 0)
+        Assert.Empty(watch.Seen)
+        Assert.Equal(DialogResult.OK, result)
+        Assert.False(field.InputFingerPrint)
+    End Sub
+
     ''' <summary>Picking fields (frmDgn_SelFlds, the print settings' field list): the template's fields under their tables,
     ''' the caller's ticked; OK gives the ticked fields' ids and "table.field" names, comma-joined.</summary>
     <Fact>
