@@ -84,6 +84,54 @@ Public Class TableDialogTests
         Assert.False(field.InputFingerPrint)
     End Sub
 
+    ''' <summary>The field's data type list: a field of a linked-server table shows its own type and loads without error
+    ''' (the type's fingerprint option is looked up by the text shown); with no identity type among the data types, every
+    ''' type stays in the list.</summary>
+    <Fact>
+    Public Sub DataTypeListHoldsTheFieldsTypes()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        gModule.g_oHome = New ESHome() With {.UseFingerPrint = True}
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        table = tables.Item(table.Name)
+        Dim field As ESRtField = table.Fields.Item(0)
+        Dim ddRepo As New ESDataDomainRepo()
+        ddRepo.Connect(st, "", "")
+        Dim text As New ESDataDomain With {.Name = db.Unique("Text"), .BaseType = CESEnum_BaseType.esBaseTypeString, .DataLen = 50}
+        Assert.True(ddRepo.Save(text), ddRepo.ErrDescription)
+        field.DataType = text.Name
+        Dim seen As New List(Of String)
+        Dim show = Sub()
+                       Dim dlg As New frmDgn_FldProp()
+                       AddHandler dlg.Shown, Sub()
+                                                 Dim cbo As ComboBox = CType(dlg.Controls.Find("cboDataType", True).Single(), ComboBox)
+                                                 seen.Add(cbo.Text & " " & cbo.Items.Count & " " & dlg.Controls.Find("cmdOk", True).Single().Enabled)
+                                                 dlg.Close()
+                                             End Sub
+                       dlg.ShowAndReturn(field, table, tables, 0)
+                   End Sub
+        Dim watch As New DialogWatch()
+        EsDatabase.Exec(db.Dba(), "update ES_DataDomain set IsIdentity = 2 where IsIdentity = 1")
+        Try
+            show()
+        Finally
+            EsDatabase.Exec(db.Dba(), "update ES_DataDomain set IsIdentity = 1 where IsIdentity = 2")
+        End Try
+        Dim types As Integer = ddRepo.GetAll("").Count
+        EsDatabase.Exec(db.Dba(), "update ES_DataTable set DsId = 1 where DtId = " & table.DtId)
+        tables = repo.GetAll(tmp.RtId, True, False, False)
+        table = tables.Item(table.Name)
+        field = table.Fields.Item(0)
+        field.DataType = text.Name
+        field.InnerType = "varchar(50)"
+        show()
+        Assert.Empty(watch.Seen)
+        Assert.Equal({text.Name & " " & types & " True", text.Name & " 1 True"}, seen.ToArray())
+    End Sub
+
     ''' <summary>Picking fields (frmDgn_SelFlds, the print settings' field list): the template's fields under their tables,
     ''' the caller's ticked; OK gives the ticked fields' ids and "table.field" names, comma-joined.</summary>
     <Fact>
