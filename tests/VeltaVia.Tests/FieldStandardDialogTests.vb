@@ -156,4 +156,35 @@ Public Class FieldStandardDialogTests
         boxes = messages
         Return keys
     End Function
+
+    ''' <summary>A signature standard's saved bindings, table and field id pairs, show their fields ticked, and only
+    ''' theirs: a field whose table and field ids stand across two pairs is not.</summary>
+    <Fact>
+    Public Sub SignatureBindingsTickTheirPairsOnly()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table, New ESRtField With {.Name = "Qty", .BaseType = CESEnum_BaseType.esBaseTypeNum, .L = 10})
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim tables As ESRtTables = repo.GetAll(tmp.RtId, True, False, False)
+        table = tables.Item(table.Name)
+        Dim item As ESRtField = table.Fields.Item("Item"), qty As ESRtField = table.Fields.Item("Qty")
+        Dim sign As New ESRtFldStd With {.StdType = CESEnum_StdType.StdType_Signature}
+        ' The pairs (table, Qty), (999, table) and (Item, 998): the table and Item stand next to each other across two.
+        sign.FldSign.BindRtfIds = String.Join(""",""", {CStr(table.Id), CStr(qty.Id), "999", CStr(table.Id), CStr(item.Id), "998"})
+        item.FldStdList.Add(sign)
+
+        Dim dlg As New frmDgn_FldStds()
+        Dim ticked As New List(Of Integer)
+        AddHandler dlg.Shown, Sub()
+                                  For Each fld As ESRtField In table.Fields
+                                      If dlg.tvSign.GetNode("SIGN_FLD" & fld.Id) IsNot Nothing Then ticked.Add(fld.Id)
+                                  Next
+                                  dlg.Close()
+                              End Sub
+        Dim watch As New DialogWatch()
+        dlg.ShowAndReturn(table, tables, item)
+        Assert.Empty(watch.Seen)
+        Assert.Equal({qty.Id}, ticked.ToArray())
+    End Sub
 End Class
