@@ -132,6 +132,42 @@ Public Class TableDialogTests
         Assert.Equal({text.Name & " " & types & " True", text.Name & " 1 True"}, seen.ToArray())
     End Sub
 
+    ''' <summary>A field's display format whose save fails (a custom format longer than the stored column takes): the
+    ''' error is shown, and the field keeps the format it had when the dialog is then cancelled.</summary>
+    <Fact>
+    Public Sub FieldKeepsItsFormatWhenTheNewOneFailsToSave()
+        Dim st As CESTypeConnState = DocumentDialogTests.SignIn(db)
+        Dim table As ESRtTable = Nothing
+        Dim tmp As cTmp = db.NewTemplate(st, table)
+        Dim repo As New ESRtTableRepo()
+        repo.Connect(st, "", "")
+        Dim field As ESRtField = repo.GetAll(tmp.RtId, True, False, False).Item(table.Name).Fields.Item(0)
+        Dim before As String = field.DataFormat
+
+        Dim dlg As New frmDgn_FldDataFormat()
+        Dim errors As New List(Of String)
+        Dim closer As New Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    Dim shown As Form = Application.OpenForms.OfType(Of frmPub_EchoError)().FirstOrDefault()
+                                    If shown Is Nothing Then Return
+                                    closer.Stop()
+                                    errors.Add(shown.Controls.Find("txtDesc", True).Single().Text)
+                                    shown.Close()
+                                End Sub
+        AddHandler dlg.Shown, Sub()
+                                  dlg.txtCustom.Text = New String("0"c, 1600)
+                                  closer.Start()
+                                  CType(dlg.Controls.Find("cmdOk", True).Single(), Button).PerformClick()
+                                  CType(dlg.Controls.Find("cmdCancel", True).Single(), Button).PerformClick()
+                              End Sub
+        Dim watch As New DialogWatch()
+        Dim classType As modFldFormat.CESEnum_FontClass
+        Assert.Equal(DialogResult.Cancel, dlg.ShowAndReturn(field, classType))
+        Assert.Empty(watch.Seen)
+        Assert.Single(errors)
+        Assert.Equal(before, field.DataFormat)
+    End Sub
+
     ''' <summary>Picking fields (frmDgn_SelFlds, the print settings' field list): the template's fields under their tables,
     ''' the caller's ticked; OK gives the ticked fields' ids and "table.field" names, comma-joined.</summary>
     <Fact>
