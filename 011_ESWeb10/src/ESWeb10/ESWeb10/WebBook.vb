@@ -1133,6 +1133,7 @@ Partial Public Class WebBook
             For Each oT In m_oESTabs
 
                 dt = "" : sNoClearFlds = ""
+                itemsD = ",,".Split(","c)
                 nflds = oT.Fields.Count
                 Key = "T" & CStr(oT.Id) 'dbtName
 
@@ -1178,7 +1179,7 @@ Partial Public Class WebBook
                     For ic = 0 To nflds
                         If oT.Style = CESEnum_TabStyle.row_tab Then
                             dt = itemsD(ic)
-                            Key = Key & "_" & ic.ToString
+                            Key = "T" & CStr(oT.Id) & "_" & ic.ToString
                         End If
                         If String.IsNullOrEmpty(dt) Then
                             Continue For
@@ -1199,6 +1200,7 @@ Partial Public Class WebBook
                         sql = Replace(sql, "@kk1", SqlText_(kk))
                         m_oDba.ExecSql(sql, para, Nothing, False, Nothing)
                     Next
+                    Key = "T" & CStr(oT.Id)
                 End If
 
                 If Len(sNoClearFlds) > 0 Then
@@ -1360,6 +1362,7 @@ Partial Public Class WebBook
 
         Catch exc As Exception
             If beginTrans Then m_oDba.RollbackTrans()
+            pushErr_(-201, exc.Message)
         End Try
 
     End Sub

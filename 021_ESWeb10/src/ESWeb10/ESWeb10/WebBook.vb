@@ -886,15 +886,14 @@ Partial Public Class WebBook
             If flds.Length > 0 Then
                 For i = 0 To flds.Length - 1
                     If flds(i).Length > 0 Then
-                        prompt = prompt & flds(i).Substring(flds(i).IndexOf("_") + 1) & "+"
+                        prompt = flds(i).Substring(flds(i).IndexOf("_") + 1)
+                        nl = ruleRoot.SelectNodes("//Fld[@FldId='" & prompt & "']")
+                        For Each node In nl
+                            node.SetAttribute("OnlyView", -3)
+                        Next
                     End If
                 Next
             End If
-
-            nl = ruleRoot.SelectNodes("//Fld[@FldId='" & prompt & "']")
-            For Each node In nl
-                node.SetAttribute("OnlyView", -3)
-            Next
         End If
 
     End Sub
@@ -948,7 +947,7 @@ Partial Public Class WebBook
         Dim flag As String = ""
         If eleRuleMustDo Is Nothing Then Exit Sub
 
-        eles = eleRuleMustDo.SelectNodes("//Fld")
+        eles = eleRuleMustDo.SelectNodes("Fld")
         For Each ele In eles
             flag = ele.Attributes("RuleFlag").Value
             soureids = ele.GetAttribute("FldIds")
@@ -1171,6 +1170,7 @@ Partial Public Class WebBook
             For Each thistable In m_newall
                 resultV = ""
                 rdFlds = ""
+                arrFlds = ff.Split(",")
                 lnFld = thistable.Fields.Count
 
                 ' Detail table names are built from the table id, for example table 7 becomes
@@ -1219,7 +1219,7 @@ Partial Public Class WebBook
                     For nf = 0 To lnbeginI
                         If thistable.Style = CESEnum_TabStyle.hand Then
                             resultV = arrFlds(nf)
-                            whereStr = whereStr & "_" & nf.ToString
+                            whereStr = "esrttid39" & CStr(thistable.Id) & "_" & nf.ToString
                         End If
                         If Not String.IsNullOrEmpty(resultV) Then
                             resultV = vbTab & resultV
@@ -1234,6 +1234,7 @@ Partial Public Class WebBook
                             m_DBAccessor.ExecSql(updSql, params, Nothing, False, Nothing)
                         End If
                     Next nf
+                    whereStr = "esrttid39" & CStr(thistable.Id)
 
                 End If
                 If Len(rdFlds) > 0 Then
@@ -1401,8 +1402,9 @@ Partial Public Class WebBook
             Next
             If dbCon Then m_DBAccessor.CommitTrans()
         Catch Exp As Exception
-            ' Errors are swallowed after rollback, and NewBook carries on opening the case.
+            ' Errors are recorded after rollback, and NewBook carries on opening the case.
             If dbCon Then m_DBAccessor.RollbackTrans()
+            Call RaiseErr(-201, Exp.Message)
         End Try
 
     End Sub
