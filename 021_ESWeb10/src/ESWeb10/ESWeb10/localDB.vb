@@ -102,6 +102,7 @@ From {
             End If
 
             If onlyRecord Is Nothing Then
+                conn.RollbackTrans()
                 Exit Sub
             End If
 
@@ -124,7 +125,7 @@ From {
                 '保存一个表的实际值到库
                 If tt.Style = CESEnum_TabStyle.esTsPrjInfo Then
                     If tableRecord.FirstChild.ChildNodes.Count = 0 Then
-                        Exit Sub
+                        Continue For
                     End If
                     '行式表单只保存一行
                     saveOnlyPrjRow2DB(conn, tt, DirectCast(tableRecord.FirstChild, XmlElement), kk, onSaveByXl)
