@@ -104,6 +104,7 @@ Partial Public Class BaseBook
                 iBeginRow = iCState
                 iDataColCnt = iCustIndent - iCState + 1
             Else
+                iBeginRow = 1
                 iDataColCnt = 1
             End If
             ' SheetId is 1-based while moArrV is 0-based.
@@ -121,6 +122,9 @@ Partial Public Class BaseBook
                 End If
                 eBaseType = oComp.BaseType
                 bOnly = inc.pubfunc.f_itemExists(sCol, sOnlyInds, "")
+                If Len(sOnlyInds) > 0 AndAlso Not bOnly Then
+                    Continue For
+                End If
                 If Len(sExcInds) > 0 Then
                     bExc = inc.pubfunc.f_itemExists(sCol, sExcInds, "")
                 Else
@@ -211,14 +215,14 @@ Partial Public Class BaseBook
             vSRng = ivSheet(1).rng.Copy()
 
             If ivSheet.Style = CESEnum_TabStyle.TS_CROSSTAB Then
-                ' For example, r1 = 5, lvRows = 3 and MaxRn = 10 give rows 8 to 18. The group-link
+                ' For example, r1 = 5, lvRows = 3 and MaxRn = 10 give rows 8 to 14. The group-link
                 ' branch applies the same shift to columns, and other styles keep the range
                 ' unchanged.
                 vSRng.r1 = vSRng.r1 + lvRows
-                vSRng.r2 = (vSRng.r1 + ivSheet.MaxRn)
+                vSRng.r2 = (vSRng.r1 - lvRows + ivSheet.MaxRn - 1)
             ElseIf ivSheet.Style = CESEnum_TabStyle.TS_GROUPLINK Then
                 vSRng.c1 = vSRng.c1 + lvRows
-                vSRng.c2 = (vSRng.c1 + ivSheet.MaxRn)
+                vSRng.c2 = (vSRng.c1 - lvRows + ivSheet.MaxRn - 1)
             End If
             sfld_VA = New Dictionary(Of String, Integer)
 
