@@ -23,7 +23,7 @@ Partial Public Class TreeNodeEx
 
 #If DUPLICATE_COPY Then ' the other half of the class holds the built copy
 	Protected Overrides Sub RenderPreText(ByVal writer As HtmlTextWriter)
-	    writer.AddAttribute("", Value)
+	    writer.AddAttribute(HtmlTextWriterAttribute.Value, Value)
 	    ' Must come before the base call, since queued attributes attach to the next tag written.
 	    MyBase.RenderPreText(writer)
 	End Sub
