@@ -81,9 +81,11 @@ Public Class FileLoadPromptFrm
             If resp Then
                 icn = Icon.FromHandle(info.hIcon)
                 bm = icn.ToBitmap
+                If PictureBox1.Image IsNot Nothing Then PictureBox1.Image.Dispose()
                 PictureBox1.Image = bm
                 Module1.DestroyIcon(info.hIcon)
             Else
+                If PictureBox1.Image IsNot Nothing Then PictureBox1.Image.Dispose()
                 PictureBox1.Image = Nothing
             End If
             Label1.Text = CurClass.local_path
@@ -96,7 +98,7 @@ Public Class FileLoadPromptFrm
             If CurClass.complete_size = before_one_second_complect_size Then
                 Label2.Text = Label2.Text & My.Resources.Res.S00007 & My.Resources.Res.S00006
             Else
-                Label2.Text = Label2.Text & My.Resources.Res.S00007 & GetFormatTime((CurClass.total_size - CurClass.complete_size) / (CurClass.complete_size - before_one_second_complect_size))
+                Label2.Text = Label2.Text & My.Resources.Res.S00007 & GetFormatTime((CurClass.total_size - CurClass.complete_size) / (2 * (CurClass.complete_size - before_one_second_complect_size)))
             End If
             ' Must come after both the speed and the remaining time, which read the old value.
             before_one_second_complect_size = CurClass.complete_size
