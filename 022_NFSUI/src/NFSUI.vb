@@ -107,17 +107,17 @@ Partial Public Class NFSUI
 
     Private Sub 上传列表ToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles 上传列表ToolStripMenuItem.Click
         ' ShowDialog blocks until the window closes, so BringToFront only runs afterwards.
-        OperationHistoryFrm.ShowDialog()
+        If Not OperationHistoryFrm.Visible Then OperationHistoryFrm.ShowDialog()
         OperationHistoryFrm.BringToFront()
     End Sub
 
     Private Sub 下载列表ToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles 下载列表ToolStripMenuItem.Click
-        OperationHistoryFrm.ShowDialog()
+        If Not OperationHistoryFrm.Visible Then OperationHistoryFrm.ShowDialog()
         OperationHistoryFrm.BringToFront()
     End Sub
 
     Private Sub 日志ToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles 日志ToolStripMenuItem.Click
-        OperationHistoryFrm.ShowDialog()
+        If Not OperationHistoryFrm.Visible Then OperationHistoryFrm.ShowDialog()
         OperationHistoryFrm.BringToFront()
     End Sub
 
