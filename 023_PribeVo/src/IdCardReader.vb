@@ -269,9 +269,11 @@ Public Class IdCardReader
             ' Read_Content.
             If (File.Exists(BASEPATH & "\zp.bmp")) Then
                 info.PhotPath = BASEPATH & "\zp.bmp"
-                Dim strm = File.Open(info.PhotPath, FileMode.Open)
-                info.Photo = System.Drawing.Image.FromStream(strm)
-                strm.Close()
+                Using strm = File.Open(info.PhotPath, FileMode.Open)
+                    Using img = System.Drawing.Image.FromStream(strm)
+                        info.Photo = New System.Drawing.Bitmap(img)
+                    End Using
+                End Using
                 Return True
             ElseIf (File.Exists(BASEPATH & "\xp.wlt")) Then
                 Dim ping = BASEPATH & "\xp.wlt"
@@ -281,9 +283,11 @@ Public Class IdCardReader
                     ' zp.bmp is not removed by _DeleteFiles, so PhotPath still names a file after
                     ' ReadIDCard returns.
                     info.PhotPath = BASEPATH & "\zp.bmp"
-                    Dim strm = File.Open(info.PhotPath, FileMode.Open)
-                    info.Photo = System.Drawing.Image.FromStream(strm)
-                    strm.Close()
+                    Using strm = File.Open(info.PhotPath, FileMode.Open)
+                        Using img = System.Drawing.Image.FromStream(strm)
+                            info.Photo = New System.Drawing.Bitmap(img)
+                        End Using
+                    End Using
                     Return True
                 Else
                     info.ErrNumber = -1
