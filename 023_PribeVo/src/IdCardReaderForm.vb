@@ -119,7 +119,7 @@ Public Class IdCardReaderForm
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function IdCardInfoToHash() As Hashtable
-        If m_oInfo Is Nothing Then
+        If m_oInfo Is Nothing OrElse m_oInfo.ErrNumber <> ERR_NUMBER.SUCCESS Then
             Return Nothing
         End If
         Dim hasInfo As New Hashtable
@@ -149,8 +149,8 @@ Public Class IdCardReaderForm
         m_sClientPath = path
         Me.ShowDialog()
         If (DialogResult = Windows.Forms.DialogResult.OK) Then
-            ' This may be Nothing even though True is returned, when OK is pressed before the
-            ' first tick has run.
+            ' This may be Nothing even though True is returned, when OK is pressed before a
+            ' card has been read successfully.
             info = IdCardInfoToHash()
             Return True
         End If

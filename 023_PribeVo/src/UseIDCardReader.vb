@@ -22,9 +22,9 @@ Public Class UseIdCardReader
         Dim i As Integer
         Dim hs As New Hashtable
         r = ""
-        ' Any result other than OK returns an empty string.
+        ' Any result other than OK, or OK before a good read, returns an empty string.
         dr = d.showAndReturn(Environment.CurrentDirectory, hs)
-        If dr Then
+        If dr AndAlso hs IsNot Nothing Then
             r = hs(0).ToString
             If r <> "" Then
                 ' Keys 0 to 10 join with "|", so a field containing "|" shifts every later field.
