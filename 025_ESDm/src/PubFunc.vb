@@ -39,8 +39,12 @@ Public Class PubFunc
         process.StartInfo.CreateNoWindow = True
 
         process.Start()
+        process.BeginOutputReadLine()
+        process.BeginErrorReadLine()
         process.StandardInput.WriteLine(command)
         process.StandardInput.WriteLine("exit")
+        process.StandardInput.Close()
+        process.Dispose()
 
     End Sub
 
@@ -129,7 +133,7 @@ L0:
             If list = splitChar Then
                 itemList = ""
             Else
-                itemList = list.Substring(1, list.Length - 2)
+                itemList = list.Substring(splitChar.Length, list.Length - 2 * splitChar.Length)
             End If
         End If
 
@@ -197,7 +201,7 @@ L0:
         Dim l As Integer
         l = fileName.LastIndexOf(".")
         '如果文件以"."结尾，则返回""
-        If l > 0 AndAlso l <= fileName.Length - 1 Then
+        If l > 0 AndAlso l <= fileName.Length - 1 AndAlso l > fileName.LastIndexOf("\") Then
             GetFileExtend = fileName.Substring(l + 1)
         End If
     End Function
@@ -210,7 +214,7 @@ L0:
     Public Shared Function FileIsImage(ByVal fileName As String) As Boolean
         Dim extName As String = GetFileExtend(fileName)
         If extName = "" Then Return False
-        Return cstImageFileTypeExts.Contains(extName.ToLower)
+        Return ("|" & cstImageFileTypeExts & "|").Contains("|." & extName.ToLower & "|")
     End Function
 
     ''' <summary>取文件名，返回值不区分大小写</summary>
@@ -219,7 +223,7 @@ L0:
 
         Dim l As Integer
         l = filePath.LastIndexOf("\")
-        If l >= 0 AndAlso l < filePath.Length - 1 Then
+        If l < filePath.Length - 1 Then
             GetFileName = filePath.Substring(l + 1)
         End If
     End Function
@@ -246,7 +250,7 @@ L0:
         noVerFile = ""
         noVerPath = ""
 
-        If cstProFileTypeExts.Contains(fileName.Substring(fileName.Length - 4, 4)) Then
+        If fileName.Length >= 4 AndAlso cstProFileTypeExts.Contains(fileName.Substring(fileName.Length - 4, 4)) Then
             noVerFile = fileName
         ElseIf fileName.Contains(".") Then
             noVerFile = fileName.Substring(0, fileName.LastIndexOf("."))
@@ -303,7 +307,7 @@ L0:
     Public Shared Function ProFileNameNoVer(ByVal fileName As String) As String
         If Not fileName.Contains(".") Then Return fileName
 
-        If cstProFileTypeExts.Contains(fileName.Substring(fileName.Length - 4, 4)) Then
+        If fileName.Length >= 4 AndAlso cstProFileTypeExts.Contains(fileName.Substring(fileName.Length - 4, 4)) Then
             ProFileNameNoVer = fileName
         ElseIf IsNumeric(fileName.Substring(fileName.LastIndexOf(".") + 1)) Then
             ProFileNameNoVer = fileName.Substring(0, fileName.LastIndexOf("."))
