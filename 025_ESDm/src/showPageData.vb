@@ -193,6 +193,7 @@ Friend Class showPageData
                         Dim nError As Integer?
                         ' #Qry numbers the taken rows from 1 in a session temporary table,
                         ' which the following select reads through this accessor.
+                        Call oDba.ExecSql("if object_id('tempdb..#Qry') is not null drop table #Qry", New cESParams(), Nothing, True, nError)
                         sql = "select identity(int,1,1) as _rowNum,a.* into #Qry from (" + sql + ") a"
                         Call oDba.ExecSql(sql, params1, Nothing, True, nError)
                         ' The outer select has no placeholders, so it gets an empty parameter
