@@ -266,6 +266,7 @@ Partial Public Class PubFunc
     Public Shared Sub IgnoreChar(ignoreChars As String, ByRef v As Object)
         If String.IsNullOrEmpty(ignoreChars) OrElse v Is Nothing Then Return
         For Each s As String In ignoreChars.Split(","c)
+            If s = "" Then Continue For
             If s.ToUpper = "CHAR(10)" Then
                 v = v.ToString.Replace(vbLf, "")
             ElseIf s.ToUpper = "CHAR(32)" Then

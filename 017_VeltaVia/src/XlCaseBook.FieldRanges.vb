@@ -643,10 +643,12 @@ Partial Friend Class XlCaseBook
     Private Sub IgnoreChar(ByVal fld As XlField, ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer)
         If String.IsNullOrEmpty(fld.IgnoreChar) Then Return
         Dim itemvalue As Object = m_oOperator.getValue2(sheetId, r1, c1)
+        If itemvalue Is Nothing Then Return
         Dim oldvalue As Object = itemvalue
         Dim ss() As String = fld.IgnoreChar.Split(",")
         Dim s As String
         For Each s In ss
+            If s = "" Then Continue For
             If s.ToUpper = "CHAR(10)" Then
                 itemvalue = itemvalue.ToString.Replace(vbLf, "")
             ElseIf s.ToUpper = "CHAR(32)" Then

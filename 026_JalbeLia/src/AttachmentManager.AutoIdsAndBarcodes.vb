@@ -72,6 +72,7 @@ Partial Class AttachmentManager
                 cellValue = CStr(CalcEngine.getValue2(sheetIdx, row1, col1))
                 ' _lastValue holds what the cell read when the previous check finished (see the
                 ' end of this method). An unchanged value skips the whole revert-and-clear block.
+                If Len(cellValue) > 0 And cellValue = CStr(_lastValue) And fld.triggerAutoId = "" Then Exit Sub
                 If cellValue <> CStr(_lastValue) Then
                     If Len(cellValue) > 0 Then
                         If fld.StdType = CESEnum_StdType.ItemIdx _
@@ -296,9 +297,11 @@ L0:
         ' turns "A B-1" into "AB1".
         Dim ignoreItems() As String = fld.IgnoreChar.Split(","c)
         Dim value = CalcEngine.getValue2(sheetIdx, row, col)
+        If value Is Nothing Then Exit Sub
         Dim oldValue = value
         Dim ignoreItem As String
         For Each ignoreItem In ignoreItems
+            If String.IsNullOrEmpty(ignoreItem) Then Continue For
             If ignoreItem.ToUpper() = "CHAR(10)" Then
                 value = value.ToString().Replace(vbLf, "")
             ElseIf ignoreItem.ToUpper() = "CHAR(32)" Then
