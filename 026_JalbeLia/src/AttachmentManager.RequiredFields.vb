@@ -205,7 +205,7 @@ Partial Friend Class AttachmentManager
         If String.IsNullOrEmpty(paths) Then Return True
         Try
             params = New cESParams()
-            sql = "update case_pic set name='' where kk=? and path=?"
+            sql = "update case_pic set path='' where kk=? and path=?"
             ' Paths are split on commas to match the list built by CollectMissingPictures, so a
             ' path must not contain a comma. The same two parameter slots are overwritten on every
             ' pass.
@@ -434,7 +434,7 @@ CheckDone:
                     sql = "select count(*) from " & picTab & " where kk=? and rtfId=" & fld.fldId
                     sql += " and (path<>'' or fromNo<>'' or no<>'') "
                     rs = CaseDatabase.ExecQuery(sql, params, Nothing)
-                    filled = rs.fields(0, 0) = 1
+                    filled = rs.fields(0, 0) > 0
                 End If
             End If
         Catch ex As Exception

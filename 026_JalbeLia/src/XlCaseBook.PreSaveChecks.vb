@@ -287,8 +287,8 @@ Partial Class XlCaseBook
         End Try
     End Function
     ''' <summary>
-    ''' Blanks the picture name but keeps the row and its path. An empty list returns True without
-    ''' touching the database.
+    ''' Blanks the picture path but keeps the row. An empty list returns True without touching the
+    ''' database.
     ''' </summary>
     Private Function PreSave_RemoveNotExistPics(notExistPics As String) As Boolean
         Dim aryPic() As String
@@ -299,9 +299,9 @@ Partial Class XlCaseBook
             Exit Function
         End If
         Try
-            '将case_pic表中照片名称置空
+            '将case_pic表中照片路径置空
             oParams = New cESParams
-            sqlUpdate = "update case_pic set name='' where kk=? and path=?"
+            sqlUpdate = "update case_pic set path='' where kk=? and path=?"
             aryPic = notExistPics.Split(",")
             Dim i As Integer
             For i = 0 To aryPic.Length - 1
