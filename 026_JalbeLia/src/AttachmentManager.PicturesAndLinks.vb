@@ -113,7 +113,7 @@ Partial Friend Class AttachmentManager
                         End If
 
                         sql = "select " + strSelectName + " from " + tableName + " where kk=? "
-                        sql = sql + " and not exists (select 1 from " + strTableName + " where kk=? and " + strTmp + " and r=" + tableName + ".rn + " + CStr(f1)
+                        sql = sql + " and not exists (select 1 from " + strTableName + " where kk=? and " + strTmp + CStr(IIf(table.Style = CESEnum_TabStyle.ESTABSTYLE_LOWER, " and c=", " and r=")) + tableName + ".rn + " + CStr(f1)
                         If table.Style = CESEnum_TabStyle.ESTABSTYLE_LEFT Then
                             sql = sql + " and c=" + tableName + ".cn + " + CStr(f2)
 
