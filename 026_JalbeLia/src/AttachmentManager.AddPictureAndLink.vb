@@ -372,7 +372,7 @@ Partial Friend Class AttachmentManager
 
         Dim t As XlTable = Nothing
         If Not extTabRng(fd.sheetId, r, c, r, c, fd, CESEnum_TabStyle.ESS_COMMON, t, False, False) Then
-            Exit Sub
+            GoTo L1
         End If
 
 
