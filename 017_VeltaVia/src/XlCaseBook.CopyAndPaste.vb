@@ -66,6 +66,7 @@ Partial Friend Class XlCaseBook
                 If f.BaseType = CESEnum_BaseType.picture Then
                     If Not String.IsNullOrEmpty(CStr(v)) Then
                         sPathRef = g_oEMnew.picToLocal(CStr(v), 1)
+                        sPath = ""
                         If sPathRef <> "" Then
                             ' Keeps the tail after the last backslash, backslash included:
                             ' "C:\a\b.png" gives "\b.png".

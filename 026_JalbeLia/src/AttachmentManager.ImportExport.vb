@@ -87,6 +87,7 @@ Partial Friend Class AttachmentManager
                 If m.BaseType = CESEnum_BaseType.ESPic Then
                     If Not String.IsNullOrEmpty(o) Then
                         q = AppState.SessionManager.picToLocal(o, 1)
+                        w = ""
                         If q <> "" Then
                             ' Keeps the extension with its dot; for example, "C:\p\a.png" gives
                             ' ".png".
