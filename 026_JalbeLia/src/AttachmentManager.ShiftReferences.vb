@@ -291,7 +291,7 @@ Partial Friend Class AttachmentManager
                 If ele_Col.GetAttribute(StringCR & "2") >= inseI + jy - 1 Then
                     ele_Col.SetAttribute(StringCR & "2", ele_Col.GetAttribute(StringCR & "2") - jy)
                 Else
-                    ele_Col.SetAttribute(StringCR & "2", inseI)
+                    ele_Col.SetAttribute(StringCR & "2", inseI - 1)
                     ' Val makes the comparison numeric. An end not above the start is dropped, so
                     ' the entry becomes a single cell.
                     If Val(ele_Col.GetAttribute(StringCR & "2")) <= Val(ele_Col.GetAttribute(StringCR & "1")) Then

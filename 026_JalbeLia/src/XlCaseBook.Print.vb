@@ -87,11 +87,11 @@ Partial Friend Class XlCaseBook
             Case "up"
                 For Each oItem In oNl
                     ' Example with lOldR2=10 and 3 deleted: a Prop from 5 to 20 becomes 5 to 17. A
-                    ' Prop from 5 to 11 has its end set to 10.
+                    ' Prop from 5 to 11 has its end set to 9.
                     If CDbl(oItem.GetAttribute(insertAt & "2")) >= lOldR2 + insertRowNum - 1 Then
                         oItem.SetAttribute(insertAt & "2", CDbl(oItem.GetAttribute(insertAt & "2")) - insertRowNum)
                     Else '<lOldR2 + insertRowNum - 1 and >=iShRow 
-                        oItem.SetAttribute(insertAt & "2", lOldR2)
+                        oItem.SetAttribute(insertAt & "2", lOldR2 - 1)
                         ' An end not greater than the start is dropped. The Prop then has only a
                         ' start, the same form the shift branches accept.
                         If CDbl(oItem.GetAttribute(insertAt & "2")) <= CDbl(oItem.GetAttribute(insertAt & "1")) Then
