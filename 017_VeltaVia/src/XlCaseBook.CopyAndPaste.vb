@@ -518,8 +518,13 @@ errHandle:
         ' fldIds stays Nothing when no listed field is found, and IsNullOrEmpty catches that.
         If String.IsNullOrEmpty(fldIds) OrElse String.IsNullOrEmpty(tableIds) Then Return dicRtfValue
 
-        ' All listed tables go into one from clause, and only the first row is read.
-        sql = String.Format("select {0} from {1} where kk=?", fldIds, tableIds)
+        ' All listed tables go into one from clause, joined on kk, and only the first row is read.
+        Dim tabs As String() = tableIds.Split(","c)
+        Dim kkCond As String = tabs(0) & ".kk=?"
+        For i = 1 To tabs.Length - 1
+            kkCond &= " and " & tabs(i) & ".kk=" & tabs(0) & ".kk"
+        Next
+        sql = String.Format("select {0} from {1} where {2}", fldIds, tableIds, kkCond)
         params = New cESParams
         params.SetText(0, "kk", m_sKk)
         rsTemp = m_oDbaLocal.ExecQuery(sql, params)

@@ -121,8 +121,8 @@ Partial Class AttachmentManager
             Exit Function
         End If
 
-        ' Prompt-cell styles are cleared before saving and restored at the end, so any early False
-        ' return leaves them cleared.
+        ' Prompt-cell styles are cleared before saving and restored at the end, and also before
+        ' any early False return.
         CalcEngine.ClearStyleOfFillPromptCell_All()
 
         reletedRtIds = ""
@@ -138,6 +138,7 @@ Partial Class AttachmentManager
                 If Not IsRowCountWithinLimit() Then
                     If Not rtRepo.CreateBigCrossTable(rt) Then
                         ErrorControl.EchoError(AppInstance.ExcelAppHwnd, rtRepo.ErrNumber, rtRepo.ErrDescription, "Xl_2_Db", True, False)
+                        CalcEngine.SetStyleOfFillPromptCell_All()
                         Return False
                     End If
                     ' Only sections that received an overflow table join this list, and the loop
@@ -151,6 +152,7 @@ Partial Class AttachmentManager
                 If Not IsSmallTable(Tables.ItemById(rt.Id)) Then
                     If Not rtRepo.CreateBigDetailTable(rt) Then
                         ErrorControl.EchoError(AppInstance.ExcelAppHwnd, rtRepo.ErrNumber, rtRepo.ErrDescription, "Xl_2_Db", True, False)
+                        CalcEngine.SetStyleOfFillPromptCell_All()
                         Return False
                     End If
                     PubFunc.AppItemToList(rt.Id, reletedRtIds, ",", False)
@@ -166,6 +168,7 @@ Partial Class AttachmentManager
                 res = SaveTable(oTable, isAfterDtlRowsMove)
                 If Not res Then
                     ErrorControl.EchoError(AppInstance.ExcelAppHwnd, ErrorReporter.ErrNumber, ErrorReporter.ErrDescription, "Xl_2_Db", True, False)
+                    CalcEngine.SetStyleOfFillPromptCell_All()
                     Return False
                 End If
             End If
@@ -409,7 +412,13 @@ Go1:
             Return _dicRes
         End If
 
-        s = String.Format("select {0} from {1} where kk=?", tStr, tableStr)
+        Dim tbls() As String = tableStr.Split(","c)
+        Dim kkCond As String = tbls(0) & ".kk=?"
+        Dim k As Integer
+        For k = 1 To tbls.Length - 1
+            kkCond = kkCond & " and " & tbls(k) & ".kk=" & tbls(0) & ".kk"
+        Next
+        s = String.Format("select {0} from {1} where {2}", tStr, tableStr, kkCond)
         pp = New CLDBCommon.cESParams
         pp.SetText(0, "kk", _caseKey)
         oRecordset = CaseDatabase.ExecQuery(s, pp, Nothing)
