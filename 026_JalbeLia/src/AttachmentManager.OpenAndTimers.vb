@@ -171,13 +171,17 @@ Partial Friend Class AttachmentManager
                 End If
             Next
             If setStatus Then
-                ' Every active field of a row or column table is stretched to the common first and
-                ' last row of the matched fields.
+                ' Every active field of a row table is stretched to the common first and last row of
+                ' the matched fields, and of a column table to the common first and last column.
                 If curTab.Style = CESEnum_TabStyle.esTabRows OrElse curTab.Style = CESEnum_TabStyle.esTabCols Then
                     For j = 1 To curTab.FieldNum
                         curFld = curTab(j)
                         If curFld.Status Then
-                            curFld.InitRng(minRow, curFld.Rng.c1, maxRow, curFld.Rng.c2)
+                            If curTab.Style = CESEnum_TabStyle.esTabRows Then
+                                curFld.InitRng(minRow, curFld.Rng.c1, maxRow, curFld.Rng.c2)
+                            Else
+                                curFld.InitRng(curFld.Rng.r1, minCol, curFld.Rng.r2, maxCol)
+                            End If
                         End If
                     Next
                 End If
