@@ -159,6 +159,7 @@ L1:
         _auxRules = spr.GetAll(sgs)
         If _auxRules Is Nothing Then
             ErrorControl.EchoError(AppInstance.ExcelAppHwnd, spr.ErrNumber, spr.ErrDescription, "Get Rules", True, False)
+            _auxRules = New cRules
         End If
         Rules = New cRules
         Dim r As cRuleBase
