@@ -79,7 +79,7 @@ Partial Friend Class AttachmentManager
         ' The field's range is cut to where it overlaps limitRng. Level tables (or BIFF headMark
         ' 1) are cut by rows, list tables (or BIFF headMark 2) by columns, and BIFF headMark 0 by
         ' both. With no overlap, the full field range is kept.
-        If limitToRange = True Then
+        If limitToRange = True AndAlso limitRng IsNot Nothing Then
             If fldRng.sheetIdx = limitRng.sheetIdx Then
                 If tabStyle = CESEnum_TabStyle.ESTabLevel OrElse (tabStyle = CESEnum_TabStyle.ESTabBIFF AndAlso field.headMark = 1) Then
                     If limitRng.r2 >= fldRng.r1 AndAlso limitRng.r1 <= fldRng.r2 Then

@@ -351,7 +351,7 @@ L1:
                     If oTable.Style = CESEnum_TabStyle.ESCROSSTABLE Then
                         Continue For
                     ElseIf oTable.Style = CESEnum_TabStyle.ESFLATTABLE Then
-                        If Not SaveTableRows(oTable, "", bCheckFileToTemp) Then Exit Function
+                        If Not SaveTableRows(oTable, "", bCheckFileToTemp) Then GoTo L2
                     Else
                         ' A download skips repeat tables in this pass and cross tables in the
                         ' next.
@@ -361,7 +361,7 @@ L1:
                         ' Repeat tables that fail IsSmallTable are not written here.
                         If IsSmallTable(oTable) = False Then Continue For
 
-                        If Not SaveTableRows(oTable, , , , , bCheckFileToTemp) Then Exit Function
+                        If Not SaveTableRows(oTable, , , , , bCheckFileToTemp) Then GoTo L2
                     End If
                 End If
             Next
@@ -374,7 +374,7 @@ L1:
                     Dim oTable = _tables.Item(i)
                     If oTable.Status Then
                         If Not bForDownload AndAlso oTable.Style = CESEnum_TabStyle.ESCROSSTABLE Then
-                            If Not SaveTableRows(oTable, "", False, Nothing, False, False) Then Exit Function
+                            If Not SaveTableRows(oTable, "", False, Nothing, False, False) Then GoTo L2
                         End If
                     End If
                 Next
@@ -393,6 +393,10 @@ L1:
         ErrorControl.AssignErr(ErrorReporter, Err.Number, Err.Description & "", "xl_2_localDb")
         If Not bTransOuter AndAlso CaseDatabase.inTrans Then CaseDatabase.RollbackTrans()
         Resume L0
+L2:
+        SaveAllTables = False
+        If Not bTransOuter AndAlso CaseDatabase.inTrans Then CaseDatabase.RollbackTrans()
+        GoTo L0
     End Function
 
     '将Xl对象的数据趟入数据库。包括多行表、十字表
@@ -480,10 +484,10 @@ L1:
 
     Private Sub InsertRowsBatch(ByRef fldNames As Object(), ByRef fldTypes As Object(), ByVal oTab As XlTable, Optional ByVal subFields As String = "", Optional ByVal bCheckFileToTemp As Boolean = False, Optional ByRef specRng As CellRange = Nothing, Optional ByVal bXlToDbLineByLine As Boolean = False)
         Dim rng As CellRange = oTab.Rng.Clone()
-        ' specRng must be set whenever bCheckFileToTemp is True. On the same sheet, the range is
+        ' The range is narrowed only when bCheckFileToTemp is True and specRng is set. On the same sheet, the range is
         ' cut to its overlap with specRng along the repeat axis only: rows for row-repeat tables,
         ' columns for column-repeat tables.
-        If bCheckFileToTemp AndAlso specRng.sheetIdx = rng.sheetIdx Then
+        If bCheckFileToTemp AndAlso specRng IsNot Nothing AndAlso specRng.sheetIdx = rng.sheetIdx Then
             If oTab.Style = CESEnum_TabStyle.ESREPEATTABLEATROW Then
                 rng.r1 = ArrayHelper.MaxOf(specRng.r1, rng.r1)
                 rng.r2 = ArrayHelper.MinOf(specRng.r2, rng.r2)
