@@ -175,9 +175,10 @@ Partial Friend Class AttachmentManager
                 If .headMark = mark Then
                     If Len(fieldList) > 0 Then
                         fieldList = fieldList & ","
-                    Else
+                    End If
+                    If Len(ids) = 0 Then
                         '添加@1用到，用于hz表达式函数取得表体字段
-                        firstFldId = table(i).fldId
+                        firstFldId = .fldId
                     End If
                     ids = ids & .fldId
                 End If
@@ -311,9 +312,13 @@ Partial Friend Class AttachmentManager
             Return False
         End If
 
-        ' Matches a field id that follows a colon in Tag, so "0:5,1:7" marks fields 5 and 7 as not
+        ' Matches the field id after the colon of each pair in Tag, so "0:5,1:7" marks fields 5 and 7 as not
         ' carried over.
-        Return tag.Contains(":" & fldId.ToString())
+        For Each cinfo As String In tag.Split(","c)
+            Dim parts As String() = cinfo.Split(":"c)
+            If parts.Length > 1 AndAlso parts(1) = fldId.ToString() Then Return True
+        Next
+        Return False
     End Function
 
     '20121201
