@@ -335,12 +335,16 @@ Partial Friend Class XlCaseBook
         ds = m_oDbaLocal.ExecQuery(sql, p)
 
         ' The position map is built before any update, so later lookups still see the old
-        ' positions after earlier rows have moved. A duplicate r_c pair makes Add throw.
-        While Not ds.eof
-            Rids.Add(ds.fields("r") & "_" & ds.fields("c"), ds.fields("rowId"))
-            ds.MoveNext()
-        End While
-        ds.Close()
+        ' positions after earlier rows have moved. A duplicate r_c pair makes Add throw, and the
+        ' reader is closed all the same.
+        Try
+            While Not ds.eof
+                Rids.Add(ds.fields("r") & "_" & ds.fields("c"), ds.fields("rowId"))
+                ds.MoveNext()
+            End While
+        Finally
+            ds.Close()
+        End Try
         For i As Integer = 0 To UBound(arrVals, 2)
             rnReOrd = f.Rng.r1
             cnReOrd = f.Rng.c1

@@ -586,6 +586,7 @@ L1:
                  " and rtfId = " + CStr(field.fldId) + " "
         rs = CaseDatabase.ExecQuery(sql, params, Nothing)
         positions = New Dictionary(Of String, String)
+        Try
         ' All current positions are read before any update, so moving one row onto a cell another
         ' row used to occupy does not disturb later lookups. Dictionary.Add throws if two rows of
         ' this field share a position.
@@ -597,8 +598,10 @@ L1:
             rs.MoveNext()
         Loop
 
+        Finally
         ' The reader is closed before the updates run on the same table.
         rs.Close()
+        End Try
         ' i is the record's new 0-based index, and sequences(0, i) is its former 1-based sequence.
         ' For example, with RCDown, r1 = 4, i = 2 and former sequence 5, the row stored at r = 8
         ' moves to r = 6.
