@@ -65,6 +65,7 @@ Partial Class AttachmentManager
         rstT = CaseDatabase.ExecQuery(s, p)
         Using rstT
             If rstT.eof Then
+                CaseDatabase.ExecSql("update case_dd set waiting=0 where kk=? and waiting=1", p)
                 Return
             End If
             Do While Not rstT.eof
