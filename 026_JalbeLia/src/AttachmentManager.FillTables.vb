@@ -164,6 +164,7 @@ Partial Class AttachmentManager
         Dim needSetType As Boolean
 
         Dim key As String
+        Dim ownTrans As Boolean
 
         Try
             Dim descHasSpec As Boolean = Not String.IsNullOrEmpty(orderFields)
@@ -303,6 +304,7 @@ Partial Class AttachmentManager
                     If Not bInTrans Then    '在动态数组中，不具有在事务中删除的条件
                         If hasData Then
                             CaseDatabase.BeginTrans()
+                            ownTrans = True
                         End If
                     End If
 
@@ -362,6 +364,7 @@ Partial Class AttachmentManager
 
 
                     If Not bInTrans Then If hasData Then CaseDatabase.CommitTrans()
+                    ownTrans = False
                 End If
 
                 rngFldFill = ComputeFieldRange(fieldFld, tabStyle, recCount, startPos, 0, 1) '0为脚标
@@ -413,6 +416,7 @@ lb_Con:
             ' startPos is ByRef, so the next call continues right after the rows written here.
             startPos = startPos + recCount
         Catch ex As Exception
+            If ownTrans Then CaseDatabase.CommitTrans()
             ErrorControl.EchoError(ex, -3905, "", AppInstance.ExcelAppHwnd)  '2008-03-16
         Finally
             ' The recordset is disposed even on error. If the select threw, rs is Nothing and
