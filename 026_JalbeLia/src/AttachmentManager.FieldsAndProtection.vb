@@ -238,8 +238,10 @@ Friend Partial Class AttachmentManager
                 End If
             End If
         Catch ex As Exception
-            ' Any failure while dropping rolls the transaction back; the working directory is
+            ' A failure while dropping is passed on to a caller that holds the transaction.
+            ' Otherwise the transaction opened here is rolled back and the working directory is
             ' still deleted below.
+            If inTransaction Then Throw
             CaseDatabase.RollbackTrans()
         End Try
         If My.Computer.FileSystem.DirectoryExists(DBHelper.GetKKWkDir(AppState.ConnState, _caseKey)) Then
