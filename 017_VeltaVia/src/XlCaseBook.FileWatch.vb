@@ -331,6 +331,7 @@ Partial Class XlCaseBook
             ms.Position = 0
             b = md5Val.ComputeHash(ms)
             ms.Close()
+            zf.Close()
         Else
             Using fs As New System.IO.FileStream(path, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
                 ' An empty file returns "", not the MD5 of zero bytes, so it compares equal to "no

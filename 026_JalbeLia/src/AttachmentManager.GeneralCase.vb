@@ -41,6 +41,7 @@ Partial Friend Class AttachmentManager
             bf.Position = 0
             bt = md5.ComputeHash(bf)
             bf.Close()
+            z1.Close()
         Else
             ' FileShare.Read lets the file be hashed while another process still has it open for
             ' reading.
@@ -406,7 +407,7 @@ Partial Friend Class AttachmentManager
 
         If String.IsNullOrEmpty(fp) Then Exit Sub
         '20766 支持URL导入，不再校验导入的文件名
-        If InStr(LCase(fp), "http") > 0 Or InStr(LCase(fp), "ftp:") > 0 Or InStr(LCase(fp), "mailto:") > 0 Then
+        If InStr(LCase(fp), "http:") > 0 Or InStr(LCase(fp), "https:") > 0 Or InStr(LCase(fp), "ftp:") > 0 Or InStr(LCase(fp), "mailto:") > 0 Then
             fName = fp
             zipName = "@URL"
             Exit Sub

@@ -211,9 +211,9 @@ Partial Friend Class XlCaseBook
     If String.IsNullOrEmpty(path) Then
       Exit Sub
     End If
-    ' Any path containing "http", "ftp:" or "mailto:" in any case is treated as a URL and left
-    ' unchanged.
-    If InStr(LCase(path), "http") > 0 Or InStr(LCase(path), "ftp:") > 0 Or InStr(LCase(path), "mailto:") > 0 Then
+    ' Any path containing "http:", "https:", "ftp:" or "mailto:" in any case is treated as a URL
+    ' and left unchanged.
+    If InStr(LCase(path), "http:") > 0 Or InStr(LCase(path), "https:") > 0 Or InStr(LCase(path), "ftp:") > 0 Or InStr(LCase(path), "mailto:") > 0 Then
       fileName = path
       fileType = "@URL"
     Else
