@@ -649,8 +649,6 @@ Partial Friend Class XlCaseBook
     Public Sub ApplyUpdStack(rcUpdId As Integer, updStatckFromOtherClient As String)
         ' rcUpdId is recorded only after the whole list has been processed. If the JSON cannot
         ' be read, the id stays unrecorded and a later push with the same id is tried again.
-        If m_oUpdStackApplyed.Contains(rcUpdId) Then Exit Sub
-
         Dim bEvtClosed As Boolean = False
         Dim bReshUnClosed As Boolean = False
         Dim bSheetUnPrected As Boolean = False
@@ -658,6 +656,7 @@ Partial Friend Class XlCaseBook
             ' locker is Shared, so applies from every book in the process run one at a time.
             ' Monitor.Exit in Finally always releases it.
             Monitor.Enter(locker)
+            If m_oUpdStackApplyed.Contains(rcUpdId) Then Exit Sub
             '等待DD宏事件执行完毕
             Do While (g_oOperator.InEditMode)
                 ' Polls once a second until the operator leaves edit mode, so a pushed value
@@ -720,6 +719,7 @@ Partial Friend Class XlCaseBook
                             DeleteRC(u.tSty, IIf(u.tSty = CESEnum_TabStyle.Col, u.Rng.r1, u.Rng.c1), u.NofInsOrDel, Nothing, u.Rng.sheetIdx, False, True)
                     End Select
                 Catch ex2 As Exception
+                    ESCore3.[Public].CesDebug.UnitTest_DEBUG("ApplyUpdStack item error: " + ex2.Message, "ces_cax_log.txt", True, "")
                 End Try
 
             Next

@@ -177,12 +177,12 @@ Partial Class AttachmentManager
     ''' It is only marked applied after the whole list has been walked without an outer exception.
     ''' </summary>
     Public Sub ApplyUpdateStack(ByVal stackId As Integer, ByVal json As String)
-        If _appliedUpdateIds.Contains(stackId) Then Exit Sub
         Dim eventsOff As Boolean = False
         Dim screenOff As Boolean = False
         Dim unprotected As Boolean = False
         Try
             Monitor.Enter(_syncLock)
+            If _appliedUpdateIds.Contains(stackId) Then Exit Sub
             ' Interop calls fail while Excel is editing a cell, so wait in one-second steps. The
             ' lock stays held while waiting.
             While AppState.XlOperator.InEditMode
@@ -245,7 +245,7 @@ Partial Class AttachmentManager
                             DeleteRange(upd.TableStyle, IIf(upd.TableStyle = CESEnum_TabStyle.Row, upd.Range.r1, upd.Range.c1), upd.NofInsOrDel, Nothing, upd.Range.sheetIdx, False, True)
                     End Select
                 Catch ex As Exception
-
+                    CesDebug.UnitTest_DEBUG("ApplyUpdStack item error: " & ex.Message, "ces_cax_log.txt", True, "")
                 End Try
             Next
 
