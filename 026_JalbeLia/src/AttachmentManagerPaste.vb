@@ -149,6 +149,7 @@ Partial Friend Class AttachmentManager
         ' With no nodes the function returns True and ret is left as passed in.
         If Rtfs.Count = 0 Then Exit Function
 
+        MergeTabData = False
         retdoc = _xmlDoc.CreateElement("d")
         For Each n In Rtfs
             rtfId = n.GetAttribute("i")
@@ -301,6 +302,7 @@ EH:
         i = 0
         For Each ob In doc.DocumentElement.ChildNodes
             idd = ob.GetAttribute("HANDLE")
+            bret = 0
             HDDevInfo = CalcEngine.GetShapeObject(idd)
             ' An unknown shape ends the sub before rs is reassigned, so rs keeps all its original
             ' HANDLE values, even those already replaced in doc.
@@ -328,8 +330,8 @@ EH:
                     bret = 0
                 End If
             End If
-            ' HANDLE changes from a shape id to an image handle here, or to 0 when the clipboard
-            ' lacks the requested format.
+            ' HANDLE changes from a shape id to an image handle here, or to 0 when no image is
+            ' taken for the shape.
             ob.SetAttribute("HANDLE", bret)
         Next
         rs = doc.OuterXml
@@ -496,7 +498,7 @@ EH:
                         If VB.Len(strfld) > 0 Then
                             For i = 0 To vals.Length - 1
                                 PubFunc.AppItemToList("kk,rn,cn", strfld, , False)
-                                sSQL = "insert into " & tn & " (" & strfld & ") values (" & vals(i) & ",'" & Replace(_caseKey, "'", "''") & "'," & CStr(CInt((i - 1) / maxpv1) + 1) & "," & CStr(i Mod maxpv2 + 1) & ")"
+                                sSQL = "insert into " & tn & " (" & strfld & ") values (" & vals(i) & ",'" & Replace(_caseKey, "'", "''") & "'," & CStr(i \ maxpv2 + 1) & "," & CStr(i Mod maxpv2 + 1) & ")"
                                 CaseDatabase.ExecSql(sSQL)
                             Next
                         End If
