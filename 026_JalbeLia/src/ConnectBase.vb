@@ -46,6 +46,7 @@ Friend Class ConnectBase
     ''' setting restore this value, not the culture current at that time.
     ''' </summary>
     Private m_sLanguageDefault As String
+    Private m_sUILanguageDefault As String
     Public Sub New()
         m_oOperator = New xlOperator
         m_oJalbeLiaOperator = New JalbeLiaOperator
@@ -68,6 +69,9 @@ Friend Class ConnectBase
             If String.IsNullOrEmpty(m_sLanguageDefault) Then
                 m_sLanguageDefault = System.Globalization.CultureInfo.CurrentCulture.ToString()
             End If
+            If String.IsNullOrEmpty(m_sUILanguageDefault) Then
+                m_sUILanguageDefault = System.Globalization.CultureInfo.CurrentUICulture.ToString()
+            End If
 
             SettingXmlHelper.SetAppPath(My.Application.Info.DirectoryPath)
 
@@ -81,10 +85,10 @@ Friend Class ConnectBase
                     System.Threading.Thread.CurrentThread.CurrentUICulture = ci
                 End If
             Else
-                If System.Threading.Thread.CurrentThread.CurrentUICulture.ToString() <> m_sLanguageDefault Then
+                If System.Threading.Thread.CurrentThread.CurrentUICulture.ToString() <> m_sUILanguageDefault OrElse System.Threading.Thread.CurrentThread.CurrentCulture.ToString() <> m_sLanguageDefault Then
                     Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.GetCultureInfo(m_sLanguageDefault)
                     System.Threading.Thread.CurrentThread.CurrentCulture = ci
-                    System.Threading.Thread.CurrentThread.CurrentUICulture = ci
+                    System.Threading.Thread.CurrentThread.CurrentUICulture = System.Globalization.CultureInfo.GetCultureInfo(m_sUILanguageDefault)
                 Else
                     '中文，默认不用处理。
                 End If
