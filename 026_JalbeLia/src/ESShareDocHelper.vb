@@ -7,6 +7,7 @@ Imports ESCore3.Model.Entity
 Public Class ESShareDocHelper
     Private m_dInstances As New Dictionary(Of String, ESShareDocWsClient)
     Private m_shareDocSetting As ESShareDocSetting
+    Private ReadOnly m_instancesLock As New Object()
 
     Public Function UseShareDoc() As Boolean
         ' The setting is cached only once loaded. While the repository returns Nothing, each call
@@ -30,12 +31,14 @@ Public Class ESShareDocHelper
             Dim wsClient = New ESShareDocWsClient()
             ' A leftover entry for the same case is closed and removed, and that same client
             ' object is then reopened for this case.
-            If m_dInstances.ContainsKey(rcId) Then
-                '显然有问题
-                wsClient = m_dInstances(rcId)
-                wsClient.OnCaseClose()
-                m_dInstances.Remove(rcId)
-            End If
+            SyncLock m_instancesLock
+                If m_dInstances.ContainsKey(rcId) Then
+                    '显然有问题
+                    wsClient = m_dInstances(rcId)
+                    wsClient.OnCaseClose()
+                    m_dInstances.Remove(rcId)
+                End If
+            End SyncLock
 
             Dim url = m_shareDocSetting.GetShareDocServerUrl(AppState.ConnState)
             If Not wsClient.OnCaseOpen(url, rcId, AppState.ConnState.loginInfo.sesId, AppState.ConnState.loginInfo.authToken, applyUpdStack) Then
@@ -44,7 +47,9 @@ Public Class ESShareDocHelper
 
             ' Registered only after the server open succeeds. After a failed open, save-begin
             ' returns False and close does nothing for this case.
-            m_dInstances.Add(rcId, wsClient)
+            SyncLock m_instancesLock
+                m_dInstances.Add(rcId, wsClient)
+            End SyncLock
 
             Return True
         Catch ex As Exception
@@ -86,11 +91,13 @@ Public Class ESShareDocHelper
     End Sub
 
     Private Sub OnCaseSaveEnd(rcId As String, updId As Integer, updStack As String)
-        If Not m_dInstances.ContainsKey(rcId) Then
-            Exit Sub
-        End If
-        Dim wsClient = m_dInstances(rcId)
-        wsClient.OnCaseSaveEnd(updId, updStack)
+        SyncLock m_instancesLock
+            If Not m_dInstances.ContainsKey(rcId) Then
+                Exit Sub
+            End If
+            Dim wsClient = m_dInstances(rcId)
+            wsClient.OnCaseSaveEnd(updId, updStack)
+        End SyncLock
     End Sub
 
     Public Sub AsynOnCaseSaveEnd(rcId As String, updId As Integer, updStack As String)
@@ -102,18 +109,20 @@ Public Class ESShareDocHelper
 
     Public Sub OnCaseClose(rcId As String)
         Try
-            If Not m_dInstances.ContainsKey(rcId) Then
-                Exit Sub
-            End If
-            Dim wsClient = m_dInstances(rcId)
-            If wsClient Is Nothing Then
-                Exit Sub
-            End If
+            SyncLock m_instancesLock
+                If Not m_dInstances.ContainsKey(rcId) Then
+                    Exit Sub
+                End If
+                Dim wsClient = m_dInstances(rcId)
+                If wsClient Is Nothing Then
+                    Exit Sub
+                End If
 
-            wsClient.OnCaseClose()
-            ' Removed only after the client closes without throwing. On an exception the entry
-            ' stays and the error is swallowed.
-            m_dInstances.Remove(rcId)
+                wsClient.OnCaseClose()
+                ' Removed only after the client closes without throwing. On an exception the entry
+                ' stays and the error is swallowed.
+                m_dInstances.Remove(rcId)
+            End SyncLock
         Catch ex As Exception
 
         End Try
