@@ -135,7 +135,7 @@ Public Class JalbeLiaOperator
     ''' <returns></returns>
     ''' <remarks></remarks>
     Function InEditMode() As Boolean Implements IJalbeLiaOperator.InEditMode
-        AppState.XlOperator.InEditMode()
+        Return AppState.XlOperator.InEditMode()
     End Function
 
     ''' <summary>
@@ -241,6 +241,7 @@ Public Class JalbeLiaOperator
                                            [async].Completed()
                                        End If
                                    End Sub), Nothing, [async] IsNot Nothing)
+        saveSucceed = succeed
     End Sub
 
 
