@@ -524,6 +524,7 @@ Sk_1:
                 If m_oDbaLocal.inTrans Then m_oDbaLocal.CommitTrans()
             End If
         Catch ex As Exception
+            If bIntran Then Throw
             m_oDbaLocal.RollbackTrans()
         End Try
 
