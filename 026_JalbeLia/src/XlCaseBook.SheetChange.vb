@@ -151,9 +151,13 @@ Partial Friend Class XlCaseBook
                             '从d中取得绑定字典，曾字典，cellAddress,曾fld
                             GetTriggerObjs(oTab.LocalName, oFld, hTabs, tabAutoId, hBarcodeTabs, tabBarcode)
                             If EnableShareDoc Then
-                                ' The full changed range is passed, not i,j. hFlds stops a field
-                                ' from being queued twice.
-                                ProcFldChangeForShareDoc(r1, c1, r2, c2, oFld, oTab, hFlds)
+                                ' A vertical table field is passed its own cell i,j; other styles get
+                                ' the full changed range. hFlds stops a field from being queued twice.
+                                If tabSty = CESEnum_TabStyle.ESTabStyle_Ver Then
+                                    ProcFldChangeForShareDoc(i, j, i, j, oFld, oTab, hFlds)
+                                Else
+                                    ProcFldChangeForShareDoc(r1, c1, r2, c2, oFld, oTab, hFlds)
+                                End If
                             End If
                         End If
                     Next
