@@ -180,7 +180,7 @@ Partial Class XlCaseBook
                     If oTab.Style = CESEnum_TabStyle.simple Then
                         Call Xl_2_localDb_1(oTab, "")
                     Else
-                        Call Xl_2_localDb_nx(oTab, sgroup, False, Nothing)
+                        If Not Xl_2_localDb_nx(oTab, sgroup, False, Nothing) Then Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
                     End If
 
                 End If

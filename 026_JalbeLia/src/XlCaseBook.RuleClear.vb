@@ -28,6 +28,7 @@ Partial Friend Class XlCaseBook
         If Len(repVarXml) = 0 Then Exit Sub
         ' Prompt-cell styling is cleared before copying and reapplied after the last node.
         m_oOperator.ClearStyleOfFillPromptCell_All()
+        Try
         m_oXml.LoadXml( repVarXml )
         For Each oRpNode As XmlElement In m_oXml.DocumentElement.ChildNodes
             If Not oRpNode.HasChildNodes Then
@@ -125,7 +126,9 @@ Partial Friend Class XlCaseBook
                 End If
             End If
         Next
-        m_oOperator.SetStyleOfFillPromptCell_All () 
+        Finally
+            m_oOperator.SetStyleOfFillPromptCell_All () 
+        End Try
     End Sub  
 
     Private Sub Rule_clearFlds(ByRef hFldCleared As  Dictionary(Of String, Integer), ByRef t As XlTable, clearFlds As String, Optional fillOp As Enum_RuleFillOp = Enum_RuleFillOp.RuleClear, Optional ByVal hasMatchRng As Boolean = False, _
@@ -340,7 +343,8 @@ Partial Friend Class XlCaseBook
                         ' fields.
                         Xl_2_localDb_1( oXlTab, "")
                     Else
-                        Xl_2_localDb_nx ( oXlTab,  sFldIds, False, Nothing )
+                        If Xl_2_localDb_nx ( oXlTab,  sFldIds, False, Nothing ) = False Then _
+                            Err.Raise(m_err.ErrNumber, , m_err.ErrDescription)
                     End If
                 End If
              Next 
