@@ -255,7 +255,7 @@ ShowResult:
             End If
             fldMsg &= fld.FldName & "(位于" & sTmp & "),"
         Catch ex As Exception
-            Me.m_err.SetError(ex, -1)
+            Throw
         Finally
             If Not r Is Nothing Then
                 r.Dispose()

@@ -45,7 +45,7 @@ Partial Class XlCaseBook
                 If m_oTmpProp.CheckValid Then
                     If m_oOperator.AddValidationCircles(tmpValidMsg) Then
                         If inBatchImport Then
-                            m_err.SetError(oEm.ErrDescription)
+                            m_err.SetError(ErrorControl.GetErrMsg(ResourceControl.LoadResString("R28608"), tmpValidMsg))
                         Else
                             EchoMsgInExcel(ErrorControl.GetErrMsg(ResourceControl.LoadResString("R28608"), tmpValidMsg), MessageBoxIcon.Warning)
                         End If
@@ -561,8 +561,8 @@ Partial Class XlCaseBook
     ''' <param name="fldMsg">消息：保存失败的字段信息</param>
     Private Function ValidNotNull_n_(ByRef t As XlTable, ByRef fld As xlField, ByRef msg As String, ByRef fldMsg As String, _
                                      Optional ByVal rnrng As String = "*", Optional ByVal cnrng As String = "*") As Boolean
-        ' Returns True only when no empty cells are found; a failed query leaves the default
-        ' False.
+        ' Returns True only when no empty cells are found; a failed query passes its error on
+        ' to the caller.
         Dim ors As IESRecordset = Nothing
         Dim sqlv As String
 
@@ -666,6 +666,7 @@ Partial Class XlCaseBook
                 End If
             End If
         Catch Ex As Exception
+            Throw
         Finally
             Using ors
             End Using
