@@ -133,8 +133,7 @@ Partial Friend Class XlCaseBook
         If m_oTmpProp.DisableExlEventWhenGetFinger Then bOrge = DisableEvent()
 
         Dim sOrg As String = m_oOperator.value2
-        ' The flag is True only while value2 is written; an error in the write leaves it True
-        ' because EH skips the reset.
+        ' The flag is True only while value2 is written; EH clears it if the write fails.
         m_bOnGetFingerPrintValue = True
         m_oOperator.value2 = sTmp
         m_bOnGetFingerPrintValue = False
@@ -143,7 +142,7 @@ Partial Friend Class XlCaseBook
         ' left on, the method ends here and m_oActV keeps its old value.
         If Not m_oTmpProp.DisableExlEventWhenGetFinger Then Exit Sub
 
-        If bOrge Then EnableEvent()
+        If bOrge Then EnableEvent() : bOrge = False
 
         ' An unchanged value fires no triggers and leaves m_oActV as it was.
         If sOrg = sTmp Then Exit Sub
@@ -160,6 +159,8 @@ Partial Friend Class XlCaseBook
         Exit Sub
 
 EH:
+        m_bOnGetFingerPrintValue = False
+        If bOrge Then EnableEvent() : bOrge = False
         EchoError(AppInstance.ExcelAppHwnd, Err.Number, Err.Description, "FingerChecked", True, False)
     End Sub
 
@@ -556,13 +557,17 @@ EH:
                 End If
             Next
             If changedStatus Then
-                ' Both styles align only rows: every active field spans minR1 to maxR2 and
-                ' keeps its columns.
+                ' Vertical tables align rows (minR1 to maxR2, own columns); horizontal tables
+                ' align columns (minC1 to maxC2, own rows).
                 If oTab.Style = CESEnum_TabStyle.TABSTYLE_VERTICAL OrElse oTab.Style = CESEnum_TabStyle.TABSTYLE_HORIZONTAL Then
                     For iFld As Integer = 1 To oTab.FieldNum
                         Dim oFld As XlField = oTab.Item(iFld)
                         If oFld.Status Then
-                            oFld.InitRng(minR1, oFld.Rng.c1, maxR2, oFld.Rng.c2)
+                            If oTab.Style = CESEnum_TabStyle.TABSTYLE_VERTICAL Then
+                                oFld.InitRng(minR1, oFld.Rng.c1, maxR2, oFld.Rng.c2)
+                            Else
+                                oFld.InitRng(oFld.Rng.r1, minC1, oFld.Rng.r2, maxC2)
+                            End If
                         End If
                     Next
                 End If
