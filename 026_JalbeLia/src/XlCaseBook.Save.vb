@@ -31,6 +31,8 @@ Partial Class XlCaseBook
         Dim currentFullName As String
         Dim needActive As Boolean
         Dim sXml As String = ""
+        Dim ruleOpened As Boolean = False
+        Dim protRestored As Boolean = False
 
         Dim dir As String = DBHelper.GetKKWkDir(g_newConnState, m_sKk)
         ' And binds tighter than Or, so this reads (local save right And LocalUnprotect And a file
@@ -79,11 +81,13 @@ Partial Class XlCaseBook
             ' are plain copies.
             If (oRuleInsDT.AttShowRtfIds <> "") Then
                 m_oOperator.openBook(dir, SaveRuleFileName, CESEnum_BookType.BkCase)
+                ruleOpened = True
                 ' 由于一些单元格可能发生了更新，所以要更新缓存
                 ClearRngValNotSend(oRuleInsDT.AttShowRtfIds)
                 ' 清除mark
                 m_oOperator.saveBook(dir, SaveRuleFileName, sbookname, "", False, FileFormat)
                 m_oOperator.CloseBook(True, False, "")
+                ruleOpened = False
                 needActive = True
             End If
 
@@ -102,6 +106,7 @@ Partial Class XlCaseBook
         ElseIf Me.ManualUnProtected Then
             Me.UnProtectBook(True)
         End If
+        protRestored = True
 
         ' A failed local save returns False here, without any server save or update queueing.
         If Not rslt Then Exit Function
@@ -130,6 +135,20 @@ Partial Class XlCaseBook
 ' This is reached both on success and after errH. Resume Next keeps a failure here from looping
 ' back into errH.
 tagReturn: On Error Resume Next
+        ' After an error before the protection restore, an open rule copy is closed, the book is
+        ' reactivated and its protection state is put back.
+        If ruleOpened Then
+            m_oOperator.CloseBook(True, False, "")
+            needActive = True
+        End If
+        If Not protRestored Then
+            If needActive Then g_oXlMain.OnWorkbookActivate(currentFullName, "")
+            If bUnProtected Then
+                If Not ManualUnProtected Then ProtectBook(0)
+            ElseIf Me.ManualUnProtected Then
+                Me.UnProtectBook(True)
+            End If
+        End If
         ' Server data in sXml is shown in the fields, and the local file is saved again with the
         ' same protection steps. Nothing is saved if showing the data set an error.
         If Not temporary AndAlso Not Me.TmpProp.SaveFile AndAlso Len(sXml) > 0 Then
