@@ -49,9 +49,9 @@ Partial Friend Class AttachmentManager
             Else
                 n = l_Index - 1
             End If
-            ' n never lands at or before the range start. With a start of 5 and l_Index 3, n would
-            ' be 2 and becomes 6.
-            If iStart > n Then n = iStart + 1
+            ' n never lands before the range start. With a start of 5 and l_Index 3, n would be 2
+            ' and becomes 5.
+            If iStart > n Then n = iStart
             sshId = wbFormula.GetAttribute("sh")
             ' Only the end of the edited range moves, so the inserted or deleted lines fall inside
             ' it.

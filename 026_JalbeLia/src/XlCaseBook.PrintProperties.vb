@@ -127,6 +127,7 @@ errHandle:
 
     Private Function Print_expandTp(ByVal tpRoot As XmlElement, ByVal printProp As XmlElement) As Boolean
         '按打印配置数据 打印范围域
+        On Error GoTo errHandle
 
         Dim objList As XmlNodeList
         ' Tables with s=1 never expand and are skipped.
@@ -208,8 +209,8 @@ errHandle:
                     ' 29.7cm.
                     EchoMsgInExcel(GetErrMsg(LoadResString(28623), _
                             sPaperName, _
-                        String.Format(CStr(lHeight / 100), "######0.00") & "cm x " & String.Format(CStr(lWidth / 100), "######0.00") & "cm", _
-                        String.Format(CStr(gaPaperSize(lIdx - 1).x / 100), "######0.00") & "cm x " & String.Format(CStr(gaPaperSize(lIdx - 1).y / 100), "######0.00") & "cm"), _
+                        String.Format("{0:######0.00}", lHeight / 100) & "cm x " & String.Format("{0:######0.00}", lWidth / 100) & "cm", _
+                        String.Format("{0:######0.00}", gaPaperSize(lIdx - 1).x / 100) & "cm x " & String.Format("{0:######0.00}", gaPaperSize(lIdx - 1).y / 100) & "cm"), _
                         MessageBoxIcon.Exclamation)
                     Exit Function
                 End If
@@ -261,8 +262,8 @@ devNext:
                 oldSecondX = insertBase - 1
             End If
             ' This keeps the boundary past the table start. A one-line table with r1=r2=5 that
-            ' grows gives 4 from r2-1, so the boundary becomes 6.
-            If oldFirstX > oldSecondX Then oldSecondX = oldFirstX + 1
+            ' grows gives 4 from r2-1, so the boundary becomes 5.
+            If oldFirstX > oldSecondX Then oldSecondX = oldFirstX
 
             '处理行高令值
             '先获保存
