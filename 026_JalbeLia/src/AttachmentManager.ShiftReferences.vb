@@ -304,8 +304,8 @@ Partial Friend Class AttachmentManager
                 If ele_Col.GetAttribute(StringCR & "2") < (inseI + jy) Then
                     ele_Col.ParentNode.RemoveChild(ele_Col)
                 Else
-                    ' With inseI 5 and jy 3, the range 6..12 becomes 6..9.
-                    ele_Col.SetAttribute(StringCR & "1", inseI + 1)
+                    ' With inseI 5 and jy 3, the range 6..12 becomes 5..9.
+                    ele_Col.SetAttribute(StringCR & "1", inseI)
                     ele_Col.SetAttribute(StringCR & "2", ele_Col.GetAttribute(StringCR & "2") - jy)
                     If Val(ele_Col.GetAttribute(StringCR & "2")) <= Val(ele_Col.GetAttribute(StringCR & "1")) Then
                         ele_Col.RemoveAttribute(StringCR & "2")

@@ -51,6 +51,9 @@ Partial Friend Class XlCaseBook
             '对自身进行了插入删除----------问题
             ' PropertyLabel[{RC}1>=N and {RC}1<N+insertRowNum and (not({RC}2) or {RC}2>=N and {RC}2<N+insertRowNum)]
             oNl = propNode.SelectNodes("Prop[@" & insertAt & "1>=" & CStr(lOldR2) & " and @" & insertAt & "1<" & CStr(lOldR2 + insertRowNum) & " and (not(@" & insertAt & "2) or @" & insertAt & "2>=" & CStr(lOldR2) & " and @" & insertAt & "2<" & CStr(lOldR2 + insertRowNum) & " ) ]")
+            For Each oItem In oNl
+                oItem.ParentNode.RemoveChild(oItem)
+            Next
             ' while we delete , we got the left , which locate in PropertyNal[RC]1<N and RC2>=N 
             ' PropertyLabel[{RC}1<N  and {RC}2>=N 
             oNl = propNode.SelectNodes("Prop[@" & insertAt & "1<" & CStr(lOldR2) & " and @" & insertAt & "2>=" & CStr(lOldR2) & "]")
@@ -106,8 +109,8 @@ Partial Friend Class XlCaseBook
                         oItem.ParentNode.RemoveChild(oItem)
                         GoTo passTo
                     End If
-                    ' Example with lOldR2=10 and 3 deleted: a Prop from 11 to 20 becomes 11 to 17.
-                    oItem.SetAttribute(insertAt & "1", CDbl(lOldR2 + 1))
+                    ' Example with lOldR2=10 and 3 deleted: a Prop from 11 to 20 becomes 10 to 17.
+                    oItem.SetAttribute(insertAt & "1", CDbl(lOldR2))
                     oItem.SetAttribute(insertAt & "2", CDbl(oItem.GetAttribute(insertAt & "2")) - insertRowNum)
                     If CDbl(oItem.GetAttribute(insertAt & "2")) <= CDbl(oItem.GetAttribute(insertAt & "1")) Then
                         oItem.RemoveAttribute(insertAt & "2")
@@ -292,12 +295,13 @@ passTo:
             If Not String.IsNullOrEmpty(strData) Then
                 ' With no resolver, loading the returned text does not fetch external DTDs or
                 ' entities.
-                m_oXml.XmlResolver = Nothing
-                ' LoadXml replaces everything m_oXml held with the returned text. dataNode still
-                ' accepts the new root below because it was created from this same document, and
-                ' AppendChild only takes nodes owned by that document.
-                m_oXml.LoadXml(strData)
-                m_oTmpDataNode = m_oXml.DocumentElement
+                Dim oDataDoc As New XmlDocument
+                oDataDoc.XmlResolver = Nothing
+                ' The returned text is loaded into its own document, and its root is imported into
+                ' m_oXml, because dataNode was created from m_oXml and AppendChild only takes
+                ' nodes owned by that document.
+                oDataDoc.LoadXml(strData)
+                m_oTmpDataNode = CType(m_oXml.ImportNode(oDataDoc.DocumentElement, True), XmlElement)
             End If
             If Not m_oTmpDataNode Is Nothing Then dataNode.AppendChild(m_oTmpDataNode)
         Next
@@ -422,6 +426,7 @@ Err_Handle:
     ''' </summary>
     Friend Sub GetFingerTemplate()
         On Error GoTo ErrorHandler
+        Dim oldNoF As Boolean
         With m_oActF
             Dim oFpCore As ESFpCore.EsFpCore
             Dim rslt As Boolean
@@ -464,7 +469,6 @@ Err_Handle:
                 Return
             End If
 
-            Dim oldNoF As Boolean
 
 
             If m_oTmpProp.DisableExlEventWhenGetFinger Then
@@ -484,6 +488,7 @@ Err_Handle:
                 ' Events are re-enabled only if DisableEvent reported that it changed them.
                 If oldNoF Then
                     Me.EnableEvent()
+                    oldNoF = False
                 End If
                 ' With this option on, trigger objects are built here, and only when the cell
                 ' value actually changed. m_oActV is updated only on this path.
@@ -507,6 +512,10 @@ Err_Handle:
         End With
         Return
 ErrorHandler:
+        m_bOnGetFingerPrintValue = False
+        If oldNoF Then
+            Me.EnableEvent()
+        End If
         Call ErrorControl.EchoError(Err.Number, Err.Description, "GetFingerTemplate", True, 0)
     End Sub
 
