@@ -68,6 +68,8 @@ Partial Friend Class XlCaseBook
                 Else
                     newHandle = False
                 End If
+            Else
+                newHandle = 0
             End If
 
             e.SetAttribute("HANDLE", newHandle)
@@ -292,7 +294,7 @@ Partial Friend Class XlCaseBook
                                         stmt = Replace(stmt, "@f", sFieldNames, 1, -1, vbBinaryCompare)
                                         stmt = Replace(stmt, "@kk", m_sKk, 1, -1, vbBinaryCompare)
                                         stmt = Replace(stmt, "@val", arrRowVals(nPos), 1, -1, vbBinaryCompare)
-                                        stmt = Replace(stmt, "@rn", CInt((nPos - 1) / TransCount) + 1, 1, -1, vbBinaryCompare)
+                                        stmt = Replace(stmt, "@rn", nPos \ nRow + 1, 1, -1, vbBinaryCompare)
                                         ' cn cycles from 1 to nRow. With nRow 4, nPos 0 to 7 gives
                                         ' 1,2,3,4,1,2,3,4.
                                         stmt = Replace(stmt, "@cn", nPos Mod nRow + 1, 1, -1, vbBinaryCompare)
