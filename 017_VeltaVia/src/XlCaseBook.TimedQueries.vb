@@ -288,9 +288,10 @@ L1:
         Dim oRuleBaseRepo As New cRuleBaseRepo
         oRuleBaseRepo.Connect(g_newConnState, "", "")
         m_oRuleUpdsManualExec = oRuleBaseRepo.GetAll(buff)
-        ' A failed load is reported, but setup goes on with m_oRuleUpdsManualExec set to Nothing.
+        ' A failed load is reported, and setup goes on with an empty m_oRuleUpdsManualExec.
         If m_oRuleUpdsManualExec Is Nothing Then
             ErrorControl.EchoError(AppInstance.ExcelAppHwnd, oRuleBaseRepo.ErrNumber, oRuleBaseRepo.ErrDescription, cModName, True)
+            m_oRuleUpdsManualExec = New cRules
         End If
 
         ' A fresh filter keeps SuperRuleType 2 from reaching the detail-insert query.

@@ -62,6 +62,7 @@ Partial Friend Class XlCaseBook
         If m_oRuleUpds Is Nothing Then
             Call ErrorControl.EchoError(AppInstance.ExcelAppHwnd, _
            bs.ErrNumber, bs.ErrDescription, "Get Rules", True, False)
+            m_oRuleUpds = New cRules
         End If
 
         m_oRuleUpdsManualExec = New cRules
