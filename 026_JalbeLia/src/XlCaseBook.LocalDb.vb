@@ -355,7 +355,7 @@ Partial Friend Class XlCaseBook
                 ' Unique-row tables are written even when onlySimple is True.
                 If XlTab.Style = CESEnum_TabStyle.E_TS_UniqueRow Then
                     If Not Xl_2_localDb_1(XlTab, "", inBatchImport) Then
-                        Exit Function
+                        GoTo L2
                     End If
 
                 ElseIf Not onlySimple Then
@@ -363,7 +363,7 @@ Partial Friend Class XlCaseBook
                     ' A detail table that fails the data-size check is skipped, not treated as a
                     ' failure.
                     If Not CheckDetailTableDataNum(XlTab) Then Continue For
-                    If Not Xl_2_localDb_nx(XlTab, "", False, inBatchImport:=inBatchImport) Then Exit Function
+                    If Not Xl_2_localDb_nx(XlTab, "", False, inBatchImport:=inBatchImport) Then GoTo L2
 
                 End If
             End If
@@ -378,7 +378,7 @@ Partial Friend Class XlCaseBook
                     If Not onlySimple Then
                         If XlTab.Style = CESEnum_TabStyle.E_TS_crosstab Then
 
-                            If Not Xl_2_localDb_nx(XlTab) Then Exit Function
+                            If Not Xl_2_localDb_nx(XlTab) Then GoTo L2
                         End If
                     End If
                 End If
@@ -395,6 +395,13 @@ Partial Friend Class XlCaseBook
 L0:
         m_oOperator.SetStyleOfFillPromptCell_All()
         Exit Function
+L2:
+        If Not bInTrans Then
+            If m_oDbaLocal.inTrans Then
+                m_oDbaLocal.RollbackTrans()
+            End If
+        End If
+        GoTo L0
 L1:
         Xl_2_localDb = False
         Call AssignErr(m_err, CInt(CStr(Err.Number)), Err.Description, "xl_2_localDb")
