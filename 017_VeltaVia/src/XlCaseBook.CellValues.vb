@@ -619,7 +619,7 @@ lErr:
                         End If
                     ElseIf f.BaseType = CESEnum_BaseType.cstBln_Date Then
                         Xl_getV(v, f.BaseType, bIsNull, False, f.TimeFmt)
-                        If Not vOriginal Is Nothing AndAlso Not String.IsNullOrEmpty(CStr(v)) AndAlso Not IsDate(v) Then
+                        If v Is Nothing AndAlso Not vOriginal Is Nothing AndAlso Trim(CStr(vOriginal)) <> "" AndAlso CStr(vOriginal) <> ChrW(&HA0) AndAlso CStr(vOriginal) <> "0" Then
                             ' The message shows the original cell text, because v may already be
                             ' converted or cleared.
                             Err.Raise(-1, , ResourceControl.GetErrMsg(ResourceControl.LoadResString("R54955", "@ 列是时间类型，值 @ 无效。"), f.FldName, vOriginal))
@@ -674,10 +674,10 @@ lErr:
 
             With f
                 If .headMark = headMark Then
-                    If Len(fldIds) > 0 Then
-                        fldIds = fldIds & ","
+                    If Len(res) > 0 Then
+                        res = res & ","
                     Else
-                        fldIdFst = t.Item(idx).fldId
+                        fldIdFst = CStr(.fldId)
                     End If
                     res = res & CStr(.fldId)
                 End If
@@ -787,7 +787,7 @@ lErr:
                                     Err.Raise(-1, , ResourceControl.GetErrMsg(ResourceControl.LoadResString("R54954", "@ 列是数字类型，值 @ 无效。"), f.FldName, v))
                                 End If
                             ElseIf .BaseType = CESEnum_BaseType.cstBln_Date Then
-                                If Not vRaw Is Nothing AndAlso Not String.IsNullOrEmpty(CStr(v)) AndAlso Not IsDate(v) Then
+                                If v Is Nothing AndAlso Not vRaw Is Nothing AndAlso Trim(CStr(vRaw)) <> "" AndAlso CStr(vRaw) <> ChrW(&HA0) AndAlso CStr(vRaw) <> "0" Then
                                     Err.Raise(-1, , ResourceControl.GetErrMsg(ResourceControl.LoadResString("R54955", "@ 列是时间类型，值 @ 无效。"), f.FldName, vRaw))
                                 End If
                             End If
@@ -828,7 +828,7 @@ lErr:
         ' True when the id appears after a colon in fldsBase64, i.e. for the keys of
         ' GetBase64Flds. Those fields are written only by ComputeFileBase64, so the plain update
         ' skips them.
-        Return strFldsBase64.Contains(":" & rtfId.ToString)
+        Return Array.Exists(strFldsBase64.Split(","c), Function(s As String) s.Split(":"c).Length > 1 AndAlso s.Split(":"c)(1).Trim() = rtfId.ToString)
     End Function
 
     ''' <summary>
@@ -1014,7 +1014,9 @@ lErr:
             If Not allowSelfTrans AndAlso m_oDbaLocal.inTrans Then
                 m_oDbaLocal.RollbackTrans()
             End If
-            ' The error is reported and not rethrown, so Xl_2_localDb_1 still returns True.
+            ' Inside a caller's transaction the error is passed on, so the caller can roll back.
+            If allowSelfTrans Then Throw
+            ' Otherwise it is reported and not rethrown, so Xl_2_localDb_1 still returns True.
             ErrorControl.EchoError(ex, -1, "ComputeFileBase64", AppInstance.ExcelAppHwnd)
         End Try
 

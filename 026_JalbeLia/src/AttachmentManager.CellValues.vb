@@ -164,7 +164,7 @@ Partial Friend Class AttachmentManager
         End If
         Dim ids As String = ""
         ' When fieldList is given, its entries are bare ids looked up as "F" plus the id. The
-        ' result joins the matching fldIds with no separator.
+        ' result joins the matching fldIds with commas.
         For i = 1 To 0 + count
             If IsArray(fields) Then
                 fld = table("F" & (fields)(i - 1))
@@ -173,8 +173,8 @@ Partial Friend Class AttachmentManager
             End If
             With fld
                 If .headMark = mark Then
-                    If Len(fieldList) > 0 Then
-                        fieldList = fieldList & ","
+                    If Len(ids) > 0 Then
+                        ids = ids & ","
                     End If
                     If Len(ids) = 0 Then
                         '添加@1用到，用于hz表达式函数取得表体字段
