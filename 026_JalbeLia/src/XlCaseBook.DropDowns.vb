@@ -59,9 +59,9 @@ Partial Friend Class XlCaseBook
             & f.fldId & " and r = 0"
         strSql = strSql + " and name = ? and state = 1"
         Using rs As CLDBCommon.IESRecordset = m_oDbaLocal.ExecQuery(strSql, params, Nothing)
-            ' For pictures and attachments, whatever already sits at the target cell is deleted
-            ' first, so the cell keeps only the entry moved below.
-            If f.BaseType = ESEnum.CESEnum_BaseType.ES_CONTROL Or f.BaseType = ESEnum.CESEnum_BaseType.ES_Attachment Then
+            ' For pictures and attachments with an entry to move, whatever already sits at the
+            ' target cell is deleted first, so the cell keeps only the entry moved below.
+            If Not rs.eof And (f.BaseType = ESEnum.CESEnum_BaseType.ES_CONTROL Or f.BaseType = ESEnum.CESEnum_BaseType.ES_Attachment) Then
                 strSql = "delete from " + tn + " where kk = ? and rtfId = " + CStr(f.fldId) + " and r = @r and c = @c"
                 strSql = Replace(strSql, "@r", rtf_rowIdx)
                 strSql = Replace(strSql, "@c", rtf_colIdx)
