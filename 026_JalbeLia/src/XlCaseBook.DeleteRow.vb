@@ -312,6 +312,7 @@ L1:
         ' recordNum returns the record count and is left unchanged when the result is empty.
         Dim isCalStop As Boolean '自动计算是不是已停
         Dim srs As CLDBCommon.IESRecordset = Nothing
+        Dim ownTrans As Boolean = False
 
         isCalStop = False
 
@@ -471,6 +472,7 @@ L1:
                         '如果外部（批过程）已经开了事务，这里不再开启事务
                         If updPicLink Then
                             Call m_oDbaLocal.BeginTrans()
+                            ownTrans = True
                         End If
                     End If
 
@@ -531,6 +533,7 @@ L1:
                     If Not existTrans Then
                         If updPicLink Then
                             Call m_oDbaLocal.CommitTrans()
+                            ownTrans = False
                         End If
                     End If
 
@@ -581,6 +584,9 @@ L1:
             '全数据更新后记录的条目 = 在记录的条目 + 新纪录的条目
             startRn = startRn + recordNum
         Catch ex As Exception
+            If ownTrans Then
+                Call m_oDbaLocal.RollbackTrans()
+            End If
             Call ErrorControl.EchoError(ex, -3905, "", AppInstance.ExcelAppHwnd)
         Finally
 
