@@ -79,7 +79,7 @@ Private Sub Rule_doAfterQry_(ByRef rule As cRuleQry, ByVal needFill As Boolean, 
                 rFinish = t.RecNum
                 Dim sRFrom As Integer
 
-                If startR < rFinish Then
+                If startR <= rFinish Then
                     ' First leftover record's sheet row (column for N-row tables), e.g. startR=3
                     ' and r1=5 give 9; the count rFinish-startR+1 removes every record from startR
                     ' to RecNum.

@@ -58,7 +58,7 @@ Partial Friend Class AttachmentManager
             ElseIf ((t.Style = CESEnum_TabStyle.enumTabStyle_Row Or t.Style = CESEnum_TabStyle.enumTabStyle_Col) And (Not Rule.FillManner.HasMatchOp) And Rule.FillManner.IfDelRow) Then
                 tabRecNum = t.RecNum
 
-                If MaxRecLine < tabRecNum Then
+                If MaxRecLine <= tabRecNum Then
                     ' MaxRecLine is the first record to remove, counted from 1. With MaxRecLine =
                     ' 3, the first record at row 10 and RecNum = 5, this deletes 3 lines from row
                     ' 12, which are records 3 to 5.
@@ -483,7 +483,7 @@ Partial Friend Class AttachmentManager
         ' An empty list clears nothing and leaves the auto-filter untouched.
         If Len(sFldIds) = 0 Then Exit Sub
 
-        ' An error ends the loop and is not passed to the caller, so the fields after the failing
+        ' An error ends the loop and is passed to the caller, so the fields after the failing
         ' one stay uncleared.
         Try
             Dim i As Integer
@@ -545,6 +545,7 @@ Partial Friend Class AttachmentManager
                 End If
             Next
         Catch ex As Exception
+            Throw
         Finally
             ' The filter is resumed only when AppSettings.RestoreAutoFilter is set. Otherwise it
             ' stays suspended after the clear.
