@@ -48,7 +48,7 @@ Partial Module modGetWebContent
         If sStart <> "" Then
             ' Only the start part gets displaceR/displaceC; the end part is always parsed with
             ' zero displacement.
-            If Left(sStart, 1) = "R" Then
+            If isR1C1(sStart) Then
                 If CellParse(sStart, r, c, area1, errMsg) = False Then Exit Function
             Else
                 If CellParseRng(sStart, r, c, area1, errMsg, displaceR, displaceC) = False Then Exit Function
@@ -57,25 +57,37 @@ Partial Module modGetWebContent
 
         '
         If sEnd <> "" Then
-            If Left(sEnd, 1) = "R" Then
+            If isR1C1(sEnd) Then
                 If CellParse(sEnd, r, c, area2, errMsg) = False Then Exit Function
             Else
                 If CellParseRng(sEnd, r, c, area2, errMsg, 0, 0) = False Then Exit Function
             End If
         End If
         '
-        If (area2.r < area1.r And area2.r > 0) Or (area2.c < area1.c And area2.c > 0) Then
+        Dim tNum As Integer, tText As String
+        If area2.r < area1.r And area2.r > 0 Then
             '对调值
-            Dim area As tArea
-            area = area1
-            area1 = area2
-            area2 = area
+            tNum = area1.r : area1.r = area2.r : area2.r = tNum
+            tText = area1.rtext : area1.rtext = area2.rtext : area2.rtext = tText
+        End If
+        If area2.c < area1.c And area2.c > 0 Then
+            tNum = area1.c : area1.c = area2.c : area2.c = tNum
+            tText = area1.ctext : area1.ctext = area2.ctext : area2.ctext = tText
         End If
         areaBound = True
         Exit Function
 errProc:
         errMsg = Err.Description
         Exit Function
+    End Function
+
+    Private Function isR1C1(ByVal s As String) As Boolean
+        isR1C1 = False
+        If Left(s, 1) <> "R" Then Exit Function
+        Dim i As Integer = InStr(s, "C")
+        If i = 0 Then Exit Function
+        Dim rPart As String = Mid(s, 2, i - 2)
+        isR1C1 = (rPart = "" Or rPart Like "#*" Or rPart Like "[[]*")
     End Function
 
     ''' <summary>
@@ -132,6 +144,7 @@ errProc:
             s = Mid(s, 2, Len(s) - 2)
             If Not IsNumeric(s) Then GoTo ExitL0
             rc = CDbl(s) + rc
+            If rc < 1 Or rc > maxNum Then GoTo ExitL0
             ' A positive offset gets "+" so relative text is always signed or "0". It can never be
             ' mistaken for an absolute value, which is at least 1.
             If CDbl(s) > 0 Then s = "+" & s
@@ -292,7 +305,7 @@ errProc:
     ''' Relative parts are resolved against r and c. Children whose spec fails to parse add nothing.
     ''' </summary>
     Private Sub fs_insertPc(ByVal PasNode As Xml.XmlElement, ByVal rcNode As Xml.XmlElement, ByVal r As Integer, ByVal c As Integer, ByRef errMsg As String)
-        On Error Resume Next
+        On Error GoTo errProc
         ' CreateElement must use the document that owns rcNode; appending a node from another
         ' document raises an error.
         moXML = PasNode.OwnerDocument
@@ -332,9 +345,16 @@ ExitL0:
         oE = Nothing
         oNo = Nothing
         Exit Sub
+errProc:
         errMsg = errMsg & "fs_insertPc error :" & Err.Description & vbNewLine
         Resume ExitL0
     End Sub
+
+    Private Function xpathLiteral(ByVal v As String) As String
+        If InStr(v, "'") = 0 Then Return "'" & v & "'"
+        If InStr(v, """") = 0 Then Return """" & v & """"
+        Return "concat('" & Replace(v, "'", "',""'"",'") & "')"
+    End Function
 
     ''' <summary>
     ''' Returns the "i" attribute of the sheet named sheetName, or "" when it is not found or on
@@ -346,9 +366,8 @@ ExitL0:
         moXML.LoadXml(s)
         Dim oRoot As Xml.XmlElement, oSheet As Xml.XmlElement
         oRoot = moXML.DocumentElement
-        ' The name is quoted with single quotes, so a name containing one makes the query fail and
-        ' the error path returns "".
-        oSheet = oRoot.SelectSingleNode("sh[@n='" & sheetName & "']")
+        ' The name is quoted so that any apostrophe or double quote in it stays part of the value.
+        oSheet = oRoot.SelectSingleNode("sh[@n=" & xpathLiteral(sheetName) & "]")
         If oSheet Is Nothing Then
 
         Else

@@ -472,7 +472,7 @@ namespace EsWeb.Utility
                 }
                 if (s1 != "")
                 {
-                    if (Microsoft.VisualBasic.Strings.Left(s1, 1) == "R")
+                    if (isR1C1(s1))
                     {
                         if (!CellParse(s1, r, c, ref area1, ref errMsg))
                         {
@@ -489,7 +489,7 @@ namespace EsWeb.Utility
                 }
                 if (s2 != "")
                 {
-                    if (Microsoft.VisualBasic.Strings.Left(s2, 1) == "R")
+                    if (isR1C1(s2))
                     {
                         if (!CellParse(s2, r, c, ref area2, ref errMsg))
                         {
@@ -506,13 +506,18 @@ namespace EsWeb.Utility
                     }
                 }
 
-                // Endpoints are swapped when the second lies before the first. A zero coordinate
-                // means a part was absent, so it does not trigger the swap.
-                if ((area2.r < area1.r && area2.r > 0) || (area2.c < area1.c && area2.c > 0))
+                // Rows and columns are each swapped when the second lies before the first. A zero
+                // coordinate means a part was absent, so it does not trigger the swap.
+                sv = area1;
+                if (area2.r < area1.r && area2.r > 0)
                 {
-                    sv = area1;
-                    area1 = area2;
-                    area2 = sv;
+                    area1.r = area2.r; area1.rtext = area2.rtext;
+                    area2.r = sv.r; area2.rtext = sv.rtext;
+                }
+                if (area2.c < area1.c && area2.c > 0)
+                {
+                    area1.c = area2.c; area1.ctext = area2.ctext;
+                    area2.c = sv.c; area2.ctext = sv.ctext;
                 }
                 //修正自动生成的范围不正确的问题
                 fRes = true;
@@ -524,6 +529,17 @@ namespace EsWeb.Utility
             }
             return fRes;
 
+        }
+
+        static bool isR1C1(string s)
+        {
+            int i = s.IndexOf('C');
+            if (!s.StartsWith("R") || i < 1)
+            {
+                return false;
+            }
+            string rPart = s.Substring(1, i - 1);
+            return rPart == "" || char.IsDigit(rPart[0]) || rPart[0] == '[';
         }
 
         bool CellParse(string s, int r, int c, ref tArea Area, ref string errMsg)
@@ -596,6 +612,10 @@ namespace EsWeb.Utility
                 // offset: R[-2] at r = 10 gives rc = 8 and s = "-2". A positive offset gains a
                 // "+".
                 rc += Convert.ToInt32(s);
+                if (rc < 1 || rc > maxNum)
+                {
+                    return false;
+                }
                 if (Convert.ToInt32(s) > 0)
                 {
                     s = "+" + s;
@@ -840,7 +860,7 @@ namespace EsWeb.Utility
                 a = moXML.DocumentElement;
                 // Any "=" is removed from sheetName before it is matched against the n attribute.
                 // A missing sheet returns an empty string, which callers treat as not found.
-                b = a.SelectSingleNode("sh[@n='" + sheetName.Replace("=", "") + "']");
+                b = a.SelectSingleNode("sh[@n=" + f_xpathLiteral(sheetName.Replace("=", "")) + "]");
                 if (b == null)
                 {
                     return "";
