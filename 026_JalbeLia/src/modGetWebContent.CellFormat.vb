@@ -268,7 +268,7 @@ errProc:
                 
         ' A format that is already stored only gains the field id, so "3" becomes "3,7". The match
         ' needs both nf and nfl.
-        stNode = stsNode.SelectSingleNode("st[@nf='" & nf & "' and @nfl='" & nfl & "']")
+        stNode = stsNode.SelectSingleNode("st[@nf=" & xpathLiteral(nf) & " and @nfl=" & xpathLiteral(nfl) & "]")
         If stNode IsNot Nothing Then
             stNode.SetAttribute("flds", stNode.GetAttribute("flds") & "," & fldId)
             Exit Function

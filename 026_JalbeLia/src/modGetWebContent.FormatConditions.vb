@@ -237,7 +237,7 @@ Catch_:
                 ' field number, or when no <st> carries this number format.
                 If CellInFld(sheetId, c.Row, c.Column, fld, iSt, oTsNode, 0, errMsg) Then
                     If fld > 0 Then
-                        iStNode = ifstsNode.SelectSingleNode("st[@nf='" & fc.NumberFormat & "']")
+                        iStNode = ifstsNode.SelectSingleNode("st[@nf=" & xpathLiteral(CStr(fc.NumberFormat)) & "]")
                         oXmlDoc = ifstsNode.OwnerDocument
                         Dim oStF As Object
                         oStF = ifstsNode.SelectSingleNode("st[contains(@flds,'" & fld & "')]")
@@ -395,7 +395,7 @@ Catch_:
 
             ' Only sheets already listed by name in the input XML get attributes; other sheets are
             ' ignored.
-            sxN = bkNode.SelectSingleNode("sh[@n='" & shN & "']")
+            sxN = bkNode.SelectSingleNode("sh[@n=" & xpathLiteral(shN) & "]")
             If sxN Is Nothing Then
                 Continue For
             End If
@@ -434,7 +434,7 @@ Finally_:
         ' Errors are ignored here so that a failed re-activation cannot jump back into Catch_.
         On Error Resume Next
         If m_oXl.ActiveSheet.index <> activeSheet Then
-            m_oXl.Worksheets(activeSheet).Activate()
+            m_oXl.ActiveWorkbook.Sheets(activeSheet).Activate()
         End If
         Exit Sub
 Catch_:

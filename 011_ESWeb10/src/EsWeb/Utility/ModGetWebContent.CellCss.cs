@@ -130,10 +130,7 @@ namespace EsWeb.Utility
                         {
                             if (iFld > 0)
                             {
-                                // The number format is pasted into the XPath literal unescaped. A
-                                // format that contains a single quote makes the expression
-                                // invalid, and the exception is caught below.
-                                XmlNode theNumStNode = ifstsNode.SelectSingleNode("st[@nf='" + c.NumberFormat + "']") as XmlElement;
+                                XmlNode theNumStNode = ifstsNode.SelectSingleNode("st[@nf=" + f_xpathLiteral(c.NumberFormat) + "]") as XmlElement;
                                 // The "flds" list is wrapped in commas so only a whole field id
                                 // matches.
                                 XmlNode stNode = ifstsNode.SelectSingleNode("st[contains(concat(',',@flds,','),'," + iFld + ",')]") as XmlElement;

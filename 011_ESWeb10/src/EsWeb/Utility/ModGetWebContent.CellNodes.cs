@@ -245,7 +245,7 @@ namespace EsWeb.Utility
                 #region 如果已有相同格式的st，则直接引用，而不是生成新的(20130301)
                 // Reuse needs an exact match of both the cleaned and the original format. The
                 // field id is then appended, e.g. flds "3" becomes "3,7".
-                oStsNode = stsNode.SelectSingleNode("st[@nf='" + numFmt + "' and @nfl='" + numFmtOri + "']") as XmlElement;
+                oStsNode = stsNode.SelectSingleNode("st[@nf=" + f_xpathLiteral(numFmt) + " and @nfl=" + f_xpathLiteral(numFmtOri) + "]") as XmlElement;
                 if (oStsNode != null)
                 {
                     oStsNode.SetAttribute("flds", oStsNode.GetAttribute("flds") + "," + fldId);
