@@ -53,8 +53,8 @@ Partial Module modGetWebContent
             'horizontal:ColorStops(0.1)(2)  .Degree = 90
             'There is none Shared Color, all in ColorStops
             Dim cgH As String
-            ' From here to the end of the sub, errors are skipped instead of going to L1. A
-            ' failing property leaves its variable as it was, and later errors are not logged.
+            ' In the gradient block, errors are skipped instead of going to L1. A failing
+            ' property leaves its variable as it was.
             On Error Resume Next
             If Not c.Interior.Gradient Is Nothing Then
 
@@ -84,6 +84,7 @@ Partial Module modGetWebContent
                                     )
                 End If
             End If
+            On Error GoTo L1
 
             ' A conditional format fill replaces the cell fill. A DBNull pattern falls back to
             ' ColorIndex, and if that is DBNull too, the fill is cleared.
@@ -134,6 +135,7 @@ Partial Module modGetWebContent
                 oFont = c.Font
             End If
             fontid = f_getCellFonts(oFont, fontsNode, errMsg, 0, Nothing, c)
+            On Error GoTo L1
         ElseIf useBy = 1 Then
             fontid = f_getCellFonts(c.Font, fontsNode, errMsg, useBy, fmtCondition.Font, c)
         End If
@@ -358,8 +360,8 @@ L1:
         ' This exit keeps the normal path out of L0.
         Exit Function
 L0:
-        ' On error, the id returned is empty and the message carries no detail.
-        errMsg = errMsg & vbCrLf & "get font error at "
+        ' On error, the id returned is empty and the message carries the error description.
+        errMsg = errMsg & vbCrLf & "get font error at " & Err.Description
     End Function
 
     Private Function f_getCellBorders(ByVal oBorders As Microsoft.Office.Interop.Excel.Borders _
@@ -482,8 +484,8 @@ L0:
         ' Returning here keeps the normal path out of L0.
         Return bordersStyle
 L0:
-        ' On error, the border string returned is empty and the message carries no detail.
-        errMsg = errMsg & vbCrLf & "get borders error at "
+        ' On error, the border string returned is empty and the message carries the error description.
+        errMsg = errMsg & vbCrLf & "get borders error at " & Err.Description
     End Function
 
 End Module
