@@ -420,7 +420,12 @@ errProc:
             End Select
             If Left(ns, 1) = "d" Then
                 ' Only date codes get M for month. Time codes keep lowercase m as minutes.
-                nfl = Replace(nfl, "m", "M")
+                cpos = InStr(1, nfl, "h", CompareMethod.Text)
+                If cpos > 0 Then
+                    nfl = Replace(Left(nfl, cpos - 1), "m", "M") & Mid(nfl, cpos)
+                Else
+                    nfl = Replace(nfl, "m", "M")
+                End If
             End If
         End If
 

@@ -368,7 +368,11 @@ namespace EsWeb.Utility
                     if (!(s3 == ""))
                     {
                         if (s3.Substring(0, 1) == "d")
-                            numFmtOri = numFmtOri.Replace("m", "M");
+                        {
+                            // In a date with a time (d10, d11, d23) the minutes after "h" stay "m".
+                            int h = numFmtOri.IndexOf("h", StringComparison.OrdinalIgnoreCase);
+                            numFmtOri = h < 0 ? numFmtOri.Replace("m", "M") : numFmtOri.Substring(0, h).Replace("m", "M") + numFmtOri.Substring(h);
+                        }
 
                     }
                     else
