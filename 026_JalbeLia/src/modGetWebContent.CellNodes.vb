@@ -306,9 +306,9 @@ Partial Module modGetWebContent
             For r = r1 To r2
                 f1x1 = CType(sh.Cells(r, c1), EXCEL.Range).MergeArea
                 If Not IsDBNull(f1x1.MergeCells) AndAlso CBool(f1x1.MergeCells) Then
-                    ' Only rows below a merge's first row are skipped, and cells right of its
-                    ' first column are still visited.
-                    If r > f1x1.Row Then
+                    ' Rows below a merge's first row are skipped, and so are columns right of its
+                    ' first column once an earlier column of the same merge was visited.
+                    If r > f1x1.Row OrElse (c1 > f1x1.Column AndAlso c1 > CInt(f.GetAttribute("c1"))) Then
                         Continue For
                     End If
                 End If
@@ -364,7 +364,7 @@ Partial Module modGetWebContent
         Exit Function
 
 ErrH:
-
+        errMsg = errMsg & Err.Description & vbCrLf
         Exit Function
     End Function
     '合併行列號
