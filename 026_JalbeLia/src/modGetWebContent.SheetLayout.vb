@@ -230,7 +230,6 @@ nextrc2:
             axStandard.SetAttribute("splitcolumn", sh.Application.ActiveWindow.SplitColumn)
         End If
 
-        oActiveSheet.Activate()
         '-----------------------------------------------------------------------------------
 
 
@@ -245,6 +244,8 @@ nextrc2:
             axStandard.SetAttribute("gridline", IIf(sh.Application.ActiveWindow.DisplayGridlines, 1, 0))
             axStandard.SetAttribute("header", IIf(sh.Application.ActiveWindow.DisplayHeadings, 1, 0))
         End If
+
+        oActiveSheet.Activate()
 
         GetCss_GetRowsHeight(ax, sh, lStandardHeight, moXML)
         GetCss_GetColsWidth(ax, sh, lStandardWidth, moXML)
@@ -441,6 +442,7 @@ err_ren:
         Dim sh As Worksheet
         Dim pic As Shape
         wkb = m_oXl.ActiveWorkbook
+        On Error GoTo angErr
         For Each sh In wkb.Worksheets
             If sh.Shapes.Count > 0 Then
                 ' Only pictures and linked pictures are listed, and other shapes are skipped. The
@@ -477,7 +479,6 @@ err_ren:
                 Next
             End If
         Next
-        On Error GoTo angErr
         Return True
 
 angErr:
@@ -512,6 +513,7 @@ angErr:
             Next
 ContLp:
         Next
+        f_GetCharts = True
     End Function
 
 End Module
