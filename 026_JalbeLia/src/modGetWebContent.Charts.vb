@@ -456,6 +456,7 @@ L2:
         maChartType(3, i) = ResourceExternal.LoadResString("R691")
 
         i = i + 1
+        ' The viewer has no filled radar kind (its 36 is the tree map), so this maps to radar with markers.
         maChartType(0, i) = XlChartType.xlRadarFilled
         maChartType(1, i) = 35
         maChartType(2, i) = ResourceExternal.LoadResString("R693") 'R693
@@ -496,7 +497,7 @@ L2:
 
         i = i + 1
         maChartType(0, i) = XlChartType.xlStockVOHLC
-        maChartType(1, i) = 39
+        maChartType(1, i) = 40
 
     End Sub
 
