@@ -307,8 +307,10 @@ Partial Module modGetWebContent
         Dim i As Integer
         ' The size is converted to a whole number, so 10.5 rounds to 10 and then drops out as the
         ' default size.
-        If Not IsDBNull(oFont.Size) Then i = oFont.Size
-        sFontSize = i & "pt"
+        If Not IsDBNull(oFont.Size) Then
+            i = oFont.Size
+            sFontSize = i & "pt"
+        End If
         If sFontSize = cstAttFontSize & "pt" Then sFontSize = ""
         If Not IsDBNull(oFont.Color) Then
             sForeColor = getHTMLColor(CInt(oFont.Color))
@@ -358,9 +360,10 @@ Partial Module modGetWebContent
             seriesNode.SetAttribute("fomula", formula)
             arr = Split(formula, ",")
             ' A plain name,categories,values,order formula splits into 4 pieces, or 5 with a
-            ' bubble size argument. Any more means commas inside a bracketed range, and then the
-            ' plain split does not line up with caption, categories and values.
-            If UBound(arr) > 4 Then
+            ' bubble size argument. Any more, or a piece starting with a bracket, means commas
+            ' inside a bracketed range, and then the plain split does not line up with caption,
+            ' categories and values.
+            If UBound(arr) > 4 OrElse Left(arr(1), 1) = "(" OrElse Left(arr(2), 1) = "(" Then
                 f_GetChart_ParseSeriesFormula(formula, arr)
             End If
         End If
