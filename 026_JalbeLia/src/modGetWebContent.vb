@@ -89,15 +89,17 @@ Partial Module modGetWebContent
 
         ' Recorded so L3 can reactivate this sheet after conditional formats have activated other
         ' sheets.
-        iSelectBkIndex = TryCast(m_oXl.ActiveSheet, Excel.Worksheet).Index
+        iSelectBkIndex = m_oXl.ActiveSheet.Index
         iCurBkIndex = iSelectBkIndex
 
         ' Selection can be a shape or chart. Selecting A1 guarantees a Range, whose row and column
         ' serve as the base offset for conditional format formulas.
-        If TypeOf (m_oXl.Selection) Is Excel.Range = False Then TryCast(m_oXl.ActiveSheet, Excel.Worksheet).Range("A1").Select()
-        oCurrentSelection = m_oXl.Selection
-        lSelRow = oCurrentSelection.Row
-        lSelColumn = oCurrentSelection.Column
+        If TypeOf m_oXl.ActiveSheet Is Excel.Worksheet Then
+            If TypeOf (m_oXl.Selection) Is Excel.Range = False Then TryCast(m_oXl.ActiveSheet, Excel.Worksheet).Range("A1").Select()
+            oCurrentSelection = m_oXl.Selection
+            lSelRow = oCurrentSelection.Row
+            lSelColumn = oCurrentSelection.Column
+        End If
 
         oRootNode.SetAttribute("mw", 1)
 
@@ -250,6 +252,7 @@ tmp_begin:
                                 ' to make the offsets passed below relative to its own selection.
                                 oSh.Activate()
                                 iCurBkIndex = oSh.Index
+                                If TypeOf (m_oXl.Selection) Is Excel.Range = False Then oSh.Range("A1").Select()
                                 oCurrentSelection = m_oXl.Selection
                                 lSelRow = oCurrentSelection.Row
                                 lSelColumn = oCurrentSelection.Column
@@ -317,7 +320,7 @@ tmp_begin:
 L3:
         System.Threading.Thread.CurrentThread.CurrentCulture = tmpCultureInfo
         On Error Resume Next
-        If TryCast(m_oXl.ActiveSheet, Excel.Worksheet).Index <> iSelectBkIndex Then TryCast(m_oXl.Worksheets.Item(iSelectBkIndex), Excel.Worksheet).Activate()
+        If m_oXl.ActiveSheet.Index <> iSelectBkIndex Then m_oXl.Sheets.Item(iSelectBkIndex).Activate()
         ' The selection is reselected only when it differs, which avoids an extra Select call.
         If oCurrentSelection.Address(, , Excel.XlReferenceStyle.xlA1) <> TryCast(m_oXl.Selection, Excel.Range).Address(, , Excel.XlReferenceStyle.xlA1) Then oCurrentSelection.Select()
 
