@@ -54,8 +54,8 @@ Module modSafeSendKey
         End If
 
         If keyState(VK_CAPITAL) <> AfterkeyState(VK_CAPITAL) Then ' key键状态已改变
-            keybd_event(VK_CAPITAL, &H45, KEYEVENTF_EXTENDEDKEY Or 0, 0) ' 按下key键
-            keybd_event(VK_CAPITAL, &H45, KEYEVENTF_EXTENDEDKEY Or KEYEVENTF_KEYUP, 0) ' 松开key键
+            keybd_event(VK_CAPITAL, CByte(MapVirtualKey(VK_CAPITAL, 0)), 0, 0) ' 按下key键
+            keybd_event(VK_CAPITAL, CByte(MapVirtualKey(VK_CAPITAL, 0)), KEYEVENTF_KEYUP, 0) ' 松开key键
         End If
 
         If keyState(VK_SCROLL) <> AfterkeyState(VK_SCROLL) Then ' key键状态已改变
