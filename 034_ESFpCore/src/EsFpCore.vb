@@ -51,7 +51,7 @@ Public Class EsFpCore
             form.ShowDialog()
             data1 = form.m_sMainFpTemplate
             data2 = form.m_sSndFpTemplate
-            form.Close()
+            form.Dispose()
             If form.m_OK Then
                 GatherFpTemplate = True
             Else
@@ -65,7 +65,7 @@ Public Class EsFpCore
 
     Public Function GatherAndMatchFpFeatures(ByVal title As String, ByVal message As String, ByVal feaureArr As Object, ByRef matchedIndex As Integer, Optional hwnd As Integer = 0) As Boolean
         Dim retstat As Boolean = False
-        Dim form As frmGatherFp
+        Dim form As frmGatherFp = Nothing
         Try
             form = New frmGatherFp()
 
@@ -78,10 +78,11 @@ Public Class EsFpCore
                 retstat = form.showAndReturn(title, message, DirectCast(feaureArr, String()), hwnd, matchedIndex)
             End If
             m_lMatchedIndex = matchedIndex
-            form.Dispose()
         Catch ex As Exception
             m_lErrNumber = -2
             m_sErrDesc = ex.Message
+        Finally
+            If form IsNot Nothing Then form.Dispose()
         End Try
         Return retstat
     End Function
