@@ -20,6 +20,7 @@ Friend Class frmGatherFp
     Public Delegate Sub showMsg(ByVal sMsg As String)
     Public Delegate Sub setColor(ByVal color As Color)
     Public Delegate Sub rePictureBox()
+    Private Delegate Sub setImage(ByVal img As Image)
 
     Private Declare Function UpdateWindow Lib "user32" (ByVal hwnd As Integer) As Integer
 
@@ -106,6 +107,12 @@ Friend Class frmGatherFp
 
     Private Sub refreshPicture()
         PictureBox1.Refresh()
+    End Sub
+
+    Private Sub changePicture(ByVal img As Image)
+        Dim oldImg As Image = PictureBox1.Image
+        PictureBox1.Image = img
+        If oldImg IsNot Nothing Then oldImg.Dispose()
     End Sub
     ''' <summary>
     ''' Before each message, the owner window passed to showAndReturn repaints any invalid area
@@ -304,7 +311,7 @@ Friend Class frmGatherFp
 
         Catch ex As Exception
             MsgBox(ResourceControl.LoadResString("R45400", "错误:") + ex.Message + ResourceControl.LoadResString("R45401", " position:") & System.Reflection.MethodInfo.GetCurrentMethod.Name)
-            Me.Close()
+            If Me.IsHandleCreated Then Me.Invoke(New MethodInvoker(AddressOf Me.Close))
         End Try
     End Sub
 
@@ -326,7 +333,7 @@ Friend Class frmGatherFp
             Dim img As Image = Image.FromFile(picturePath)
             Dim memimg As Bitmap = New Bitmap(img)
             img.Dispose()
-            PictureBox1.Image = memimg
+            Me.Invoke(New setImage(AddressOf changePicture), New Object() {memimg})
             refreshPictureBox()
             IO.File.Delete(picturePath)
         Catch ex As Exception
