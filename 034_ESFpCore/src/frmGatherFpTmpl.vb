@@ -296,6 +296,9 @@ Friend Class frmGatherFpTmpl
         ' or the read is cancelled. The labels are set after Start, and the worker updates them
         ' through Invoke.
         Me.PictureBox1.Image = Nothing
+        Me.cmdMain.Enabled = False
+        Me.cmdSnd.Enabled = False
+        Me.cmdTest.Enabled = False
         Dim thread1 As Thread
         thread1 = New Thread(AddressOf getMainFpTemplate)
         thread1.Start()
@@ -306,6 +309,9 @@ Friend Class frmGatherFpTmpl
     End Sub
     Private Sub cmdSnd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSnd.Click
         Me.PictureBox1.Image = Nothing
+        Me.cmdMain.Enabled = False
+        Me.cmdSnd.Enabled = False
+        Me.cmdTest.Enabled = False
         Dim thread2 As Thread
         thread2 = New Thread(AddressOf getSndFpTemplate)
         thread2.Start()
@@ -334,7 +340,7 @@ Friend Class frmGatherFpTmpl
             Dim model1(templateSize + 1) As Byte
             Dim model2(templateSize + 1) As Byte
             Dim model3(templateSize + 1) As Byte
-            Dim model4((templateSize + 1) * 3) As Byte
+            Dim model4((templateSize + 2) * 3 - 1) As Byte
             Dim model(templateSize + 1) As Byte
 
             iRes = getFpImage(img1)
@@ -461,7 +467,7 @@ Friend Class frmGatherFpTmpl
             Dim model1(templateSize + 1) As Byte
             Dim model2(templateSize + 1) As Byte
             Dim model3(templateSize + 1) As Byte
-            Dim model4((templateSize + 1) * 3) As Byte
+            Dim model4((templateSize + 2) * 3 - 1) As Byte
             Dim model(templateSize + 1) As Byte
 
             iRes = getFpImage(img1)
@@ -585,7 +591,9 @@ Friend Class frmGatherFpTmpl
             Dim FrmTemp As System.Drawing.Image = System.Drawing.Image.FromFile(picturePath)
             Dim bmpTemp As New Bitmap(FrmTemp)
             FrmTemp.Dispose()
-            Me.PictureBox1.Image = bmpTemp
+            If DialogResult <> Windows.Forms.DialogResult.Cancel Then
+                Me.Invoke(New Action(Of System.Drawing.Image)(AddressOf setPicture), bmpTemp)
+            End If
             refreshPictureBox()
             ' Each captured image is written to the same fingerImage.bmp next to the assembly and
             ' deleted after display. Only one capture at a time can use this path.
@@ -595,6 +603,9 @@ Friend Class frmGatherFpTmpl
                     ResourceControl.LoadResString("R45501", " position:") & _
                     MethodBase.GetCurrentMethod.Name)
         End Try
+    End Sub
+    Private Sub setPicture(ByVal img As System.Drawing.Image)
+        Me.PictureBox1.Image = img
     End Sub
 #End Region
 
@@ -606,6 +617,9 @@ Friend Class frmGatherFpTmpl
         End If
 
         Me.PictureBox1.Image = Nothing
+        Me.cmdMain.Enabled = False
+        Me.cmdSnd.Enabled = False
+        Me.cmdTest.Enabled = False
         Dim thread3 As Thread
         thread3 = New Thread(AddressOf testTemplates)
         thread3.Start()
