@@ -54,7 +54,7 @@ Imports MetroFramework.Controls
                 selectedIdx = i
             End If
         Next
-        MyBase.SelectedIndex = selectedIdx
+        If MyBase.Items.Count > 0 Then MyBase.SelectedIndex = selectedIdx
     End Sub
 
     ''' <summary>
@@ -73,7 +73,7 @@ Imports MetroFramework.Controls
                 selectedIdx = i
             End If
         Next
-        MyBase.SelectedIndex = selectedIdx
+        If MyBase.Items.Count > 0 Then MyBase.SelectedIndex = selectedIdx
     End Sub
 
     ''' <summary>
