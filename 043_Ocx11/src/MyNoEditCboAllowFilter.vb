@@ -19,7 +19,7 @@ Imports MetroFramework.Controls
     Private Const SWP_NOMOVE As Integer = 2
 
     Private Declare Function GetComboBoxInfo Lib "user32" (ByVal hWnd As IntPtr, ByRef pcbi As COMBOBOXINFO) As Boolean
-    Private Declare Function SetWindowPos Lib "user32" (ByVal hWnd As Integer, ByVal hWndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, ByVal cy As Long, ByVal wFlags As Integer) As Integer
+    Private Declare Function SetWindowPos Lib "user32" (ByVal hWnd As Integer, ByVal hWndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal wFlags As Integer) As Integer
     Private Declare Function GetWindowRect Lib "user32" (ByVal hWnd As Integer, ByRef lpRect As RECT) As Boolean
 
     ''' <summary>
