@@ -4,10 +4,10 @@
         MyBase.New()
         InitializeComponent()
 
-        ' Paints everything in WM_PAINT into a back buffer to avoid flicker.
+        ' Requests WM_PAINT painting into a back buffer; the native control still draws the tabs.
         Me.SetStyle(ControlStyles.AllPaintingInWmPaint, True)
         Me.SetStyle(ControlStyles.OptimizedDoubleBuffer, True)
-        Me.SetStyle(ControlStyles.UserPaint, True)
+        Me.SetStyle(ControlStyles.UserPaint, False)
 
     End Sub
 
