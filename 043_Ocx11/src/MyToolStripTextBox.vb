@@ -190,6 +190,9 @@ Public Class MyToolStripTextBox
     End Sub
 
     Protected Sub TextBox_TextChanged(sender As Object, e As EventArgs)
+        If Not TextBox.IsHandleCreated Then
+            Return
+        End If
         btnClr.BeginInvoke(Sub()
                                ChangeClearButtonVisible(Not String.IsNullOrEmpty(TextBox.Text))
                                ' WordWrap is reasserted so the box stays on one line.
