@@ -20,7 +20,11 @@ Public Class DataGridViewCalendarCell
         Dim ctl As DataGridViewCalendarEditingControl = CType(DataGridView.EditingControl, DataGridViewCalendarEditingControl)
         ' Mono hands the grid to the editor only after this call; setting Value below already needs it.
         ctl.EditingControlDataGridView = DataGridView
-        ctl.Value = CDate(Me.Value)
+        If Convert.ToString(Me.Value) = "" Then
+            ctl.Value = CDate(Me.DefaultNewRowValue)
+        Else
+            ctl.Value = CDate(Me.Value)
+        End If
 
     End Sub
 
