@@ -18,7 +18,7 @@ Public Class DataGridViewCalendarColumn
             If value IsNot Nothing Then
 
                 ' Ensure that the cell used for the template is a CalendarCell.
-                If Not value.GetType.IsAssignableFrom(GetType(DataGridViewCalendarCell)) Then
+                If Not GetType(DataGridViewCalendarCell).IsAssignableFrom(value.GetType) Then
                     Throw New InvalidCastException("Must be a CalendarCell")
                 End If
             End If
