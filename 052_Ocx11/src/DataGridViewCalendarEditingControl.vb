@@ -35,8 +35,9 @@ Public Class DataGridViewCalendarEditingControl
             If TypeOf value Is [String] AndAlso Not String.IsNullOrEmpty(CType(value, String)) Then
                 Dim dateString As String = CType(value, String)
                 Dim newValue As DateTime = Me.Value
-                DateTime.TryParse(dateString, newValue)
-                Me.Value = newValue
+                If DateTime.TryParse(dateString, newValue) Then
+                    Me.Value = newValue
+                End If
             End If
         End Set
     End Property
