@@ -1,12 +1,12 @@
 Public Class DataGridViewPopButtonCell
     Inherits System.Windows.Forms.DataGridViewTextBoxCell
 
-    Dim m_oEditControl As DataGridViewPopButtonEditingControl = Nothing
+    Shared m_oEditControl As DataGridViewPopButtonEditingControl = Nothing
 
     Public Sub New()
         MyBase.New()
-        ' Used only to report a size. The grid creates its own editor from EditType.
-        m_oEditControl = New DataGridViewPopButtonEditingControl
+        ' Used only to report a size, and shared by all cells. The grid creates its own editor from EditType.
+        If m_oEditControl Is Nothing Then m_oEditControl = New DataGridViewPopButtonEditingControl
 
     End Sub
 
