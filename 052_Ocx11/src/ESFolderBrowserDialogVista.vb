@@ -159,6 +159,7 @@ Friend Class ESFolderBrowserDialogVista
 				If result = 0 Then
 					dialog.SetFolder(item)
 				End If
+				Marshal.FreeCoTaskMem(idlist)
 			End If
 		End If
 
