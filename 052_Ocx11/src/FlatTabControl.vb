@@ -248,9 +248,10 @@ Public Class FlatTabControl
 
 			Dim img As Image = Me.ImageList.Images(tabpage.ImageIndex)
 
-			Dim top As Single = (trectf.Height - img.Height) / 2 + 1
+			Dim top As Single = trectf.Y + (trectf.Height - img.Height) / 2 + 1
 			g.DrawImage(img, New PointF(left + trectf.X, top))
-			trectf.Width = (trectf.Width - left + img.Width)
+			trectf.X += left + img.Width
+			trectf.Width = (trectf.Width - left - img.Width)
 		End If
 
 		'Text
@@ -259,6 +260,8 @@ Public Class FlatTabControl
 		sf.LineAlignment = StringAlignment.Center
 		br = New SolidBrush(GetTabFontColor(tIndex))
 		g.DrawString(Me.TabPages(tIndex).Text, Me.Font, br, trectf, sf)
+		br.Dispose()
+		sf.Dispose()
 
 	End Sub
 
