@@ -1253,7 +1253,7 @@ L1:
         Optional sortMode As SortOrder = SortOrder.None,
         Optional dataFormat As Hashtable = Nothing)
 
-        Dim column As DataGridViewTextBoxColumn
+        Dim column As DataGridViewColumn
         ' Any failure, and also a Nothing table, goes straight to L0. The code there still
         ' resizes, restores the cursor, clears m_bDataSource and re-adds the check column.
         On Error GoTo L0
@@ -1272,11 +1272,10 @@ L1:
         m_hDataFormat.Clear()
 
         ' bM0070
-        rs.Columns.Add(New DataColumn("_blank"))
-        ' The caller's DataTable has just gained a "_blank" column, so this method changes the
-        ' table it is given. That column becomes the last grid column and soaks up leftover width.
-        ' If the table already holds a "_blank" column, Add throws and control jumps to L0 with
-        ' the grid left empty.
+        If Not rs.Columns.Contains("_blank") Then rs.Columns.Add(New DataColumn("_blank"))
+        ' The caller's DataTable gains a "_blank" column unless it already holds one, so this
+        ' method changes the table it is given. That column becomes the last grid column and
+        ' soaks up leftover width.
         Dim bindSource As New BindingSource(rs, Nothing)
         DataSource = bindSource
         Dim dft As Integer = -1 '获取列宽自适应的第一列索引
@@ -1287,7 +1286,7 @@ L1:
         Dim Hvis As String
         For j = 0 To nFieldNums
             Hvis = rs.Columns(j).ColumnName '(j)
-            column = CType(Columns(Hvis), DataGridViewTextBoxColumn)
+            column = Columns(Hvis)
             With column
                 If rs.Columns(j).DataType.Equals(System.Type.GetType("System.Decimal")) Then
                     ' For Decimal fields the DataColumn Caption carries a .NET format string. It
@@ -1333,7 +1332,7 @@ L1:
         column = CType(Columns(ColumnCount - 1), DataGridViewTextBoxColumn)
         ' The last grid column is the bound "_blank" field. It gets the same properties as the
         ' filler column of unbound grids.
-        BlankColumnProp(column)
+        BlankColumnProp(CType(column, DataGridViewTextBoxColumn))
         If dft = -1 Then dft = j
 
         '排序
@@ -2236,8 +2235,11 @@ L0:
             GetImage = New Icon(fileName)
             Exit Function
         End If
-        ' Image.FromFile keeps the file open for as long as the image lives.
-        GetImage = Image.FromFile(fileName)
+        ' Image.FromFile keeps the file open for as long as the image lives, so a copy is
+        ' returned and the loaded image is disposed straight away.
+        Dim oImg As Image = Image.FromFile(fileName)
+        GetImage = New Bitmap(oImg)
+        oImg.Dispose()
     End Function
     ''添加chk列用于行多选
     Private Sub AddChkSelect()
@@ -2303,7 +2305,7 @@ L0:
         ' BindingSource with rows. The "_blank" filler field gets none.
         If Not m_bFilteringEnabledValue Then Return
         If DataSource Is Nothing Then Return
-        If TryCast(DataSource, BindingSource).Count = 0 Then Return
+        If Not TypeOf DataSource Is BindingSource OrElse CType(DataSource, BindingSource).Count = 0 Then Return
         For Each column As DataGridViewColumn In Columns
             If column.Visible AndAlso Not column.Name.Equals("_blank") Then
                 column.HeaderCell = New DataGridViewAutoFilterColumnHeaderCell(column.HeaderCell)
@@ -2314,7 +2316,7 @@ L0:
     ''处理按键事件Alt + 方向键 时打开AutoFilter筛选下拉列表框
     Private Sub MyGrid_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.Alt Then
-            If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Up Then
+            If CurrentCell IsNot Nothing AndAlso (e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Up) Then
                 Dim oHeaderCell As DataGridViewAutoFilterColumnHeaderCell = TryCast(CurrentCell.OwningColumn.HeaderCell, DataGridViewAutoFilterColumnHeaderCell)
                 If oHeaderCell IsNot Nothing Then
                     oHeaderCell.ShowDropDownList()
@@ -2843,6 +2845,7 @@ L0:
         ' column to the right.
         cell = CType(Rows(row).Cells(IIf(ChkMultiSelect, col + 1, col)), DataGridViewCell)
         With data
+            m_hCustomStyle.Clear()
             Select Case .iClassType
                 Case CESEnum_FontClass.Numerial
                     CellFormatNumerial(v, cell, .iDigits, .bThousand, .iNegative)
@@ -2869,7 +2872,7 @@ L0:
 
             Dim strUsed As String
             Dim strColor As String
-            ' m_hCustomStyle holds the entries left by the last CellFormatCustom call. "used"
+            ' m_hCustomStyle holds the entries left by this cell's CellFormatCustom call, if any. "used"
             ' selects which "color" entry applies. Bracketed colour names in Chinese or English
             ' map to fixed colours; anything else uses the configured font colour.
             If m_hCustomStyle.ContainsKey("used") Then
