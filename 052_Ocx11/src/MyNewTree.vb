@@ -214,9 +214,9 @@ Public Class MyNewTree
 
         ' Example at Left 0, size 202x213: the text box is 175 wide, the tree 200 wide, the button
         ' sits at 176, and the tree height is 213 - 21 - 6 = 186.
-        txtSearchNode.Width = Bounds.Right - 2 - btnSearchNode.Width
-        MyTree1.Width = Bounds.Right - 2
-        btnSearchNode.Left = Bounds.Right - btnSearchNode.Width - 1
+        txtSearchNode.Width = Width - 2 - btnSearchNode.Width
+        MyTree1.Width = Width - 2
+        btnSearchNode.Left = Width - btnSearchNode.Width - 1
         MyTree1.Height = Height - txtSearchNode.Height - 6
 
     End Sub
