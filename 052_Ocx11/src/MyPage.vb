@@ -233,7 +233,7 @@ Public Class MyPage
 
             Me.chkMulti.Checked = value
 
-            RaiseEvent MultiChanged(value)
+            If Not Me.chkMulti.Visible Then RaiseEvent MultiChanged(value)
 
         End Set
 
@@ -266,6 +266,7 @@ Public Class MyPage
             End If
 
             Me.chkStatistic.Visible = value
+            Me.ReLayout()
 
         End Set
 
@@ -301,7 +302,7 @@ Public Class MyPage
 
             Me.chkStatistic.Checked = value
 
-            RaiseEvent StatisticChanged(value)
+            If Not Me.chkStatistic.Visible Then RaiseEvent StatisticChanged(value)
 
         End Set
 
@@ -332,6 +333,7 @@ Public Class MyPage
             End If
 
             Me.chkPreview.Visible = value
+            Me.ReLayout()
 
         End Set
 
@@ -367,7 +369,7 @@ Public Class MyPage
 
             Me.chkPreview.Checked = value
 
-            RaiseEvent PreviewChanged(value)
+            If Not Me.chkPreview.Visible Then RaiseEvent PreviewChanged(value)
 
         End Set
 
@@ -446,8 +448,8 @@ Public Class MyPage
 
     Public Sub SetPageInfo(ByVal byPage As Boolean, ByVal pageSize As Integer)
 
-        Me.chkByPage.Checked = byPage
         Me.m_iUserPageSize = pageSize
+        Me.chkByPage.Checked = byPage
 
         Me.SetPageSize(byPage)
 
@@ -616,10 +618,10 @@ Public Class MyPage
         Me.Label5.Left = Me.txtPage.Left + Me.txtPage.Width + 5
         Me.chkByPage.Left = Me.Label5.Left + Me.Label5.Width + 5
         Me.chkMulti.Left = Me.chkByPage.Left + Me.chkByPage.Width + 5
-        Me.chkStatistic.Left = Me.chkMulti.Left + Me.chkMulti.Width + 5
+        Me.chkStatistic.Left = Me.chkMulti.Left + CInt(IIf(Me.chkMulti.Visible, Me.chkMulti.Width + 5, 0))
 
         ' chkPreview follows the last visible one of chkByPage, chkMulti and chkStatistic.
-        If Not Me.chkMulti.Visible Then
+        If Not Me.chkMulti.Visible AndAlso Not Me.chkStatistic.Visible Then
 
             Me.chkPreview.Left = Me.chkByPage.Left + Me.chkByPage.Width + 5
 
@@ -716,7 +718,7 @@ Public Class MyPage
 
         End If
 
-        Me.m_bMultiSelect = Me.chkMulti.Checked
+        If Me.chkMulti.Checked Then Me.m_bMultiSelect = True
         RaiseEvent MultiChanged(Me.chkMulti.Checked)
         Me.ReLayout()
 
