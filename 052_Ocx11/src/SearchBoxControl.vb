@@ -101,6 +101,7 @@ Public Class SearchBoxControl
     Private m_lblResultTotalWidth As Integer = 150 * ResourceControl.m_fDpi
     '输入条件带来的处理
     Private Sub txtContent_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtContent.TextChanged
+        Me.m_iSelectedIndex = 1
         SearchContent()
         RefreshStatus()
     End Sub
@@ -172,7 +173,7 @@ Public Class SearchBoxControl
         iRowIndex = rowIndex - iLineCount + 3
 
         ' Matches within the first screen leave the grid at the top.
-        If rowIndex > iLineCount Then
+        If rowIndex >= iLineCount Then
             iRowIndex = rowIndex - iLineCount + 3
         Else
             iRowIndex = 0
