@@ -51,9 +51,10 @@ Public Class CMControl
     Public Shared Function ShowOperationGroup(ByVal rtId As String, rtName As String) As Boolean
         Dim f As New frmDgn_OpGrp
 
-        f.ShowAndReturn(rtId, rtName)
+        Dim re As Boolean = f.ShowAndReturn(rtId, rtName) = DialogResult.OK
 
         f = Nothing
+        Return re
     End Function
 
     ''' <summary>
