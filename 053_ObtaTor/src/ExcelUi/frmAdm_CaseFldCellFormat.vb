@@ -161,6 +161,9 @@ Public Class frmAdm_CaseFldCellFormat
                 End If
 
 
+            Else
+                xmlElBorders = Nothing
+                btnBorderTopStyle_set()
             End If
         End If
         mInit = False
@@ -361,6 +364,7 @@ Public Class frmAdm_CaseFldCellFormat
 
         If xmlElFill IsNot Nothing Then
             xmlElFill.ParentNode.RemoveChild(xmlElFill)
+            xmlElFill = Nothing
             BackgroundColorComboBox.BackColor = Color.White
         End If
 
@@ -374,11 +378,17 @@ Public Class frmAdm_CaseFldCellFormat
 
         Dim i As Integer
         Dim width As BorderWeight
+        Dim oldImage As Image = PreviewLabel.Image
         PreviewLabel.Image = Nothing
+        If oldImage IsNot Nothing Then
+            oldImage.Dispose()
+        End If
         Dim strPosition As String = ""
         Dim bm As New Bitmap(Me.PreviewLabel.Width, Me.PreviewLabel.Height)
         Dim g As Graphics = Graphics.FromImage(bm)
         If xmlElBorders Is Nothing Then
+            g.Dispose()
+            bm.Dispose()
             Exit Sub
         End If
         For i = 0 To xmlElBorders.ChildNodes.Count - 1
@@ -393,6 +403,7 @@ Public Class frmAdm_CaseFldCellFormat
             If String.IsNullOrEmpty(BorderElement.GetAttribute("linestyle")) = False Then
                 lineStyle = Integer.Parse(BorderElement.GetAttribute("linestyle"))
             Else
+                objPen.Dispose()
                 Continue For
             End If
             Select Case lineStyle
@@ -417,11 +428,13 @@ Public Class frmAdm_CaseFldCellFormat
                     ' this gives 1.2 px, 1.6 px and 1.2 px.
                     objPen.CompoundArray = New Single() {0.0F, 0.3F, 0.7F, 1.0F}
                 Case BorderLineStyle.xlLineStyleNone
+                    objPen.Dispose()
                     Continue For
             End Select
             If String.IsNullOrEmpty(BorderElement.GetAttribute("weight")) = False Then
                 width = CType(Integer.Parse(BorderElement.GetAttribute("weight")), BorderWeight)
             Else
+                objPen.Dispose()
                 Continue For
             End If
             Select Case width
@@ -449,6 +462,7 @@ Public Class frmAdm_CaseFldCellFormat
             ElseIf strPosition = "Left" Then
                 g.DrawLine(objPen, New Point(4, 4), New Point(4, PreviewLabel.Height - 4))
             End If
+            objPen.Dispose()
 
         Next
         PreviewLabel.Image = bm
