@@ -51,6 +51,9 @@ Public Class frmRun_InsertRow
         ElseIf CDbl(strNum) < 1 Then
             EchoMsg(Localizer.tdy("R24510"))
             Return False
+        ElseIf CDbl(strNum) <> Fix(CDbl(strNum)) OrElse CDbl(strNum) > Integer.MaxValue Then
+            EchoMsg(Localizer.tdy("R24509"))
+            Return False
         End If
         Return True
     End Function
