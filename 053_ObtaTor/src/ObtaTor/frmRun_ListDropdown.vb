@@ -170,6 +170,7 @@ Public Class frmRun_ListDropdown
         mRtId = rtId
         mKK = kk
         mMultiSelect = multiSelect
+        mGrpSpec = grpSpec
         limitSelectRecords = limitNum
 
         mList = list
@@ -290,13 +291,13 @@ L1:
 
         ' If the dropdown would run past the bottom of the screen, it is moved above the input box
         ' instead.
-        If Me.Bottom > sc.Bounds.Height Then
+        If Me.Bottom > sc.Bounds.Bottom Then
             Me.Top = (drectInput.Y - Me.Height)
         End If
 
         ' If it would run past the right edge, its right edge is aligned with the input box's
         ' right edge.
-        If Me.Right > sc.Bounds.Width Then
+        If Me.Right > sc.Bounds.Right Then
             Me.Left = (drectInput.X + drectInput.Width - Me.Width)
         End If
 
@@ -608,6 +609,13 @@ L1:
         With _frmCasePic
             .Width = Width
             .Height = Height
+            For i As Integer = .Controls.Count - 1 To 0 Step -1
+                Dim oldCtl As Control = .Controls(i)
+                Dim oldImg As Image = Nothing
+                If TypeOf oldCtl Is PictureBox Then oldImg = CType(oldCtl, PictureBox).Image
+                oldCtl.Dispose()
+                If oldImg IsNot Nothing Then oldImg.Dispose()
+            Next
             .Controls.Clear()
             .Controls.Add(pic)
             .Location = showLocation
@@ -818,7 +826,7 @@ L1:
             ' Double.
             If isNumeric = CESEnum_BaseType.Number Then
 
-                If Not Double.TryParse(v, 0) Then
+                If Not Double.TryParse(v, Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, 0) Then
                     Continue For
                 Else
                     PubFunc.AppItemToList(String.Format("[{0}] = {1}", colName, v), status, EXP, False)
