@@ -55,7 +55,7 @@ Friend Class AppInstance
                 Else
                     strType = "Excel"
                 End If
-                Dim strMsg = String.Format(ResourceExternal.LoadResString("R62701", "@启动失败，请检查系统环境！"), strType)
+                Dim strMsg = String.Format(ResourceExternal.LoadResString("R62701", "{0}启动失败，请检查系统环境！"), strType)
                 MsgBox(strMsg)
                 Return False
             End Try
@@ -253,8 +253,8 @@ Friend Class AppInstance
             Return process.MainModule.FileName
         Catch
             Dim query As String = "SELECT ExecutablePath, ProcessID FROM Win32_Process"
-            Dim search As New Management.ManagementObjectSearcher(query)
-            Dim results As Management.ManagementObjectCollection = search.Get()
+            Using search As New Management.ManagementObjectSearcher(query)
+            Using results As Management.ManagementObjectCollection = search.Get()
 
             Dim mo As Management.ManagementObject
             For Each mo In results
@@ -270,6 +270,8 @@ Friend Class AppInstance
             Next
 
             Return ""
+            End Using
+            End Using
         End Try
     End Function
 
@@ -328,6 +330,7 @@ Friend Class AppInstance
             m_oApp.Quit()
             m_oApp = Nothing
             m_oX = Nothing
+            Return False
         End If
         Try
             SetForegroundWindow(New IntPtr(m_iAppHwnd))
