@@ -225,6 +225,9 @@ Public Class DBPub
             ' When no organisation row matches the department, the Org fields keep the values
             ' sysVar already held.
             rs = dba.SelectTable("ES_v_DeptOrg_1", "orgNo,orgName,orgFullName", params)
+            If m_err.CheckExecIsOk(dba) = False Then
+                Return False
+            End If
 
             If rs.rowCount > 0 Then
                 sysVar.OrgNo = rs.fieldsText("orgNo")

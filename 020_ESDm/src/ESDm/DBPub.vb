@@ -222,6 +222,9 @@ Public Class DBPub
             ps.Clear()
             ps.SetText(0, "deptNo", sysVar.DeptNo, False, False)
             rs = dba.SelectTable("ES_v_DeptOrg_1", "orgNo,orgName,orgFullName", ps)
+            If Not m_err.CheckExecIsOk(dba, "") Then
+                Exit Function
+            End If
             ' With no organization row, the Org fields are cleared so they match the new user.
             If rs.rowCount > 0 Then
                 sysVar.OrgNo = rs.fieldsText("orgNo")
