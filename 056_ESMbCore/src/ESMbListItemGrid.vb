@@ -257,7 +257,7 @@ Public Class EsMbListItemGrid
 
             ' rtfId and rttId start at 0 and stay 0 when the name is empty or not found. The
             ' row is then saved with TabId 0 and FldId 0.
-            Call getRtfIdByFullName(fullName, rtfId, rttId)
+            If Not getRtfIdByFullName(fullName, rtfId, rttId) Then Return False
 
             Me.m_iListItemId = listItemId
             ' A missing or non-numeric FldIndex makes CInt throw before Save, so nothing is
