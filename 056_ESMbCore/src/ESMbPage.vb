@@ -131,6 +131,8 @@ Public Class EsMbPage
                 Return False
             End If
 
+            Me.m_bExistsDb = True
+
             Return True
         Catch ex2 As System.Runtime.InteropServices.COMException
             Me.m_err.SetError(ex2)
