@@ -162,6 +162,7 @@ Public Class EsMbFunc
                 m_err.CheckExecIsOk(m_oDba, Me.ToString())
                 Return False
             End If
+            m_bExistsDb = True
             Return True
         Catch ex As COMException
             m_err.SetError(ex)
@@ -559,6 +560,7 @@ Public Class EsMbFunc
         Try
             If node Is Nothing Then Return True
             m_iFuncId = 0
+            m_bExistsDb = False
             m_sFuncNo = RecommandNo()
             m_sFuncName = node.GetAttribute("FuncName")
             ' A missing attribute yields "", and converting "" to Integer throws, so the import
@@ -673,6 +675,7 @@ Public Class EsMbFunc
                 Return False
             End If
             m_iFuncId = 0
+            m_bExistsDb = False
             ' The exported number is ignored, and a fresh one is suggested from this database.
             m_sFuncNo = RecommandNo()
             m_sFuncName = node.GetAttribute("FuncName")
