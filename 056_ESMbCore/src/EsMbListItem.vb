@@ -403,6 +403,7 @@ Public Class EsMbListItem
             ' The row's own parameters are passed along with the blob parameter. The picture
             ' therefore goes into the row that was just inserted.
             blobParams.SetBlob(0, sBlobTmpParamFldName, sTmpFullFile) : dba.SetBlob("Es_MbListItem", blobParams, params)
+            If Not m_err.CheckExecIsOk(dba, Me.ToString) Then Return False
         End If
 
         Return True
