@@ -82,7 +82,9 @@ Public Class ESMbQry
                     iIndex += 1 : .SetText(iIndex, "IndexSpec", m_sIndexSpec)
                     iIndex += 1 : .SetText(iIndex, "IndexDesc", m_sIndexDesc)
                 End With
-                Call m_oDba.InsertTable("ES_MbQry", oInsParams)
+                If Not m_oDba.InsertTable("ES_MbQry", oInsParams) Then
+                    Throw New Exception(m_oDba.errDescription)
+                End If
             End If
 
             ' The delete and the insert are committed together. A failed commit throws, so the
