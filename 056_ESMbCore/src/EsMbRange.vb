@@ -394,6 +394,7 @@ Public Class EsMbRange
             ' RangeId is cleared so Save inserts a new row with a newly allocated id. ListId
             ' is cleared until an imported list replaces it.
             m_iRangeId = 0
+            m_bExistsDb = False
             m_iPageId = iPageId
             ' GetAttribute returns "" for a missing attribute, and CInt("") throws.
             ' RangeShowTitle, ShowType and RangeOrder are therefore required, and a missing
