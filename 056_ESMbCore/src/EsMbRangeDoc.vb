@@ -210,6 +210,7 @@ Public Class EsMbRangeItem
                 m_err.CheckExecIsOk(m_oDba, ToString)
                 Return False
             End If
+            m_bExistsDb = True
             Return True
 
         Catch ex1 As COMException
