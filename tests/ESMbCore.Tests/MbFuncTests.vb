@@ -46,6 +46,9 @@ Public Class MbFuncTests
         Dim f As EsMbFunc = NewFunc(db.Unique("R"))
         Assert.Equal(0, f.CheckUnique())
         Assert.True(f.Save(), f.ErrDescription)
+        ' Saved again after an edit, the function is updated, not inserted a second time.
+        f.funcName = db.Unique("Func")
+        Assert.True(f.Save(), f.ErrDescription)
 
         Dim read As New EsMbFunc(db.App)
         Assert.True(read.GetOne(f.funcName, EsMbFunc.CESENUM_MBFUNC_FILTER.kFilterName), read.ErrDescription)
