@@ -16,6 +16,29 @@ Public Class MyGridTests
     End Sub
 
     ''' <summary>
+    ''' A table with a Boolean field binds with its hidden field hidden, and binds again to refresh;
+    ''' a plain table set as DataSource binds with filtering on, and Alt+Down on an empty grid is
+    ''' ignored.
+    ''' </summary>
+    <Fact>
+    Public Sub RebindsTableWithCheckField()
+        Dim dt As DataTable = People()
+        dt.Columns.Add("Active", GetType(Boolean)).SetOrdinal(0)
+        Dim grd As MyGrid = Host(New MyGrid())
+        For i As Integer = 1 To 2
+            grd.SetDataSource(dt, "3", "Name", SortOrder.Descending)
+            Assert.Equal(4, grd.RowCount)
+            Assert.False(grd.Columns("Age").Visible)
+            Assert.Equal("Name", grd.SortName)
+        Next
+
+        grd = Host(New MyGrid() With {.FilteringEnabled = True})
+        Raise(grd, "OnKeyDown", New KeyEventArgs(Keys.Alt Or Keys.Down))
+        grd.DataSource = People()
+        Assert.Equal(4, grd.RowCount)
+    End Sub
+
+    ''' <summary>
     ''' A field's spreadsheet custom format picks its section by sign: the text and the colour come
     ''' from that section.
     ''' </summary>
