@@ -46,17 +46,23 @@ Public Class MyGridTests
     Public Sub FormatsFieldsByCustomFormat()
         Dim dt As New DataTable()
         dt.Columns.Add("Amount", GetType(Double))
-        dt.Rows.Add(30)
-        dt.Rows.Add(-5)
+        dt.Columns.Add("Note", GetType(String))
+        dt.Rows.Add(30, "a")
+        dt.Rows.Add(-5, "b")
         Dim formats As New Hashtable()
         formats("Amount") = "<root><numeral class='5' digits='0' thousand='0' negative='1' dataType='1' timeType='1' customType='[红色]0.00;[蓝色]-0.00' />" &
             "<align level='3' /><font font='1' color='0' /><fill bgcolor='-1' /></root>"
+        formats("Note") = "<root><numeral class='1' digits='0' thousand='0' negative='1' dataType='1' timeType='1' customType='' />" &
+            "<align level='1' /><font font='1' color='0' /><fill bgcolor='-1' /></root>"
         Dim grd As MyGrid = Host(New MyGrid())
         grd.SetDataSource(dt, dataFormat:=formats)
         Assert.Equal("30.00", grd.FormattedValue(0, "Amount"))
         Assert.Equal(Color.Red, grd.Rows(0).Cells("Amount").Style.ForeColor)
         Assert.Equal("-5.00", grd.FormattedValue(1, "Amount"))
         Assert.Equal(Color.Blue, grd.Rows(1).Cells("Amount").Style.ForeColor)
+        ' A field formatted after it keeps its own font colour.
+        Assert.Equal("b", grd.FormattedValue(1, "Note"))
+        Assert.Equal(Color.FromArgb(0), grd.Rows(1).Cells("Note").Style.ForeColor)
     End Sub
 
     <Fact>
