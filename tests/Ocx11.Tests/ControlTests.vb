@@ -50,6 +50,28 @@ Public Class ControlTests
     End Sub
 
     ''' <summary>
+    ''' Turning paging on reports the new size; a box that the host sets, or the user clears, is
+    ''' reported once, and clearing the multi box leaves multi-select on.
+    ''' </summary>
+    <Fact>
+    Public Sub ReportsEachPageBarChangeOnce()
+        Dim page As MyPage = Host(New MyPage(), 760, 31)
+        Dim asked As New List(Of String)
+        AddHandler page.PageIndexChanged, Sub(index, size) asked.Add(index & "/" & size)
+        AddHandler page.StatisticChanged, Sub(c) asked.Add("statistic " & c)
+        AddHandler page.MultiChanged, Sub(c) asked.Add("multi " & c)
+        page.SetPageInfo(False, 20)
+        page.SetPageInfo(True, 50)
+        page.StatisticSelect = True
+        page.StatisticValue = True
+        page.MultiSelect = True
+        page.MultiValue = True
+        Find(Of CheckBox)(page, "chkMulti").Checked = False
+        Assert.Equal({"1/0", "1/50", "statistic True", "multi True", "multi False"}, asked.ToArray())
+        Assert.True(page.MultiSelect)
+    End Sub
+
+    ''' <summary>
     ''' Typing in the search box marks every matching cell and the current match in its own colour;
     ''' the down button moves to the next match and the result line counts them.
     ''' </summary>
