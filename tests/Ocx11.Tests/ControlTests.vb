@@ -72,6 +72,29 @@ Public Class ControlTests
     End Sub
 
     ''' <summary>
+    ''' Text set before the box is shown is kept; typed text once it is shown brings up the clear
+    ''' button.
+    ''' </summary>
+    <Fact>
+    Public Sub ToolStripTextBoxShowsClearButton()
+        Dim box As New MyToolStripTextBox()
+        box.Text = "early"
+        Dim bar As ToolStrip = Host(New ToolStrip(), 400, 30)
+        bar.Items.Add(box)
+        Application.DoEvents()
+        Assert.Equal("early", box.Text)
+        Dim btnClear As Button = Find(Of Button)(box.TextBox, "btnClear")
+        box.Text = ""
+        Application.DoEvents()
+        box.Text = "typed"
+        Dim until As Date = Date.Now.AddSeconds(10)
+        While Not btnClear.Visible AndAlso Date.Now < until
+            Application.DoEvents()
+        End While
+        Assert.True(btnClear.Visible)
+    End Sub
+
+    ''' <summary>
     ''' Typing in the search box marks every matching cell and the current match in its own colour;
     ''' the down button moves to the next match and the result line counts them.
     ''' </summary>
