@@ -120,6 +120,11 @@ Public Class ControlTests
         Assert.Equal(Color.Orange, grd.Rows(3).Cells(nameCol).Style.BackColor)
         Assert.Equal("第 [2] 条，共 [2] 条", Find(Of Label)(box, "lblResult").Text)
 
+        ' Narrowing the text to one match starts again from the first.
+        Find(Of TextBox)(box, "txtContent").Text = "ann"
+        Assert.Equal(Color.Orange, grd.Rows(0).Cells(nameCol).Style.BackColor)
+        Assert.Equal("第 [1] 条，共 [1] 条", Find(Of Label)(box, "lblResult").Text)
+
         Find(Of TextBox)(box, "txtContent").Text = "zz"
         Assert.Equal("没有找到相关记录", Find(Of Label)(box, "lblResult").Text)
         Assert.False(grd.Rows(0).Cells(nameCol).HasStyle AndAlso grd.Rows(0).Cells(nameCol).Style.BackColor = Color.Orange)
