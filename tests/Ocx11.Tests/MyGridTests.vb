@@ -92,6 +92,21 @@ Public Class MyGridTests
         Assert.Equal("from popup", grd.Text(0, colPop))
     End Sub
 
+    ''' <summary>
+    ''' A date cell with no value opens its picker on today's date and takes the date picked.
+    ''' </summary>
+    <Fact>
+    Public Sub EditsEmptyDateCell()
+        Dim grd As MyGrid = Host(New MyGrid())
+        Dim colDate As Integer = grd.AddCol("Date", 90, MyGrid.CESEnum_GridColEditStyle.eStylePopDate, MyGrid.CESEnum_GridColDataType.eColIsDate)
+        grd.Rows.Add(1)
+        Edit(grd, colDate, Sub(ctl)
+                               Assert.Equal(Date.Today, CType(ctl, DataGridViewCalendarEditingControl).Value.Date)
+                               CType(ctl, DataGridViewCalendarEditingControl).Value = New Date(2024, 3, 1)
+                           End Sub)
+        Assert.Equal(New Date(2024, 3, 1), CDate(grd.Value(0, colDate)))
+    End Sub
+
     Private Shared Sub Edit(grd As MyGrid, col As Integer, change As Action(Of Control))
         grd.CurrentCell = grd.Rows(0).Cells(grd.ColumnIndex(col))
         If Not grd.IsCurrentCellInEditMode Then grd.BeginEdit(True)
