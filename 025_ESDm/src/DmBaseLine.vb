@@ -286,11 +286,13 @@ Public Class DmBaseLine
 
     ''' <summary>
     ''' When a different id is given, its name and repository are read first so the log names the
-    ''' baseline actually deleted, under its repository. A missing id fails with 20501 before
-    ''' anything is deleted.
+    ''' baseline actually deleted, under its repository; this object keeps its own. A missing id
+    ''' fails with 20501 before anything is deleted.
     ''' </summary>
     Public Function Delete(ByVal baseLineId As Integer) As Boolean
         m_err.Reset()
+        Dim ownName As String = m_sBaseLineName
+        Dim ownRepositoryId As Integer = m_iRepositoryId
         Try
             Dim params As New cESParams
 
@@ -330,6 +332,9 @@ Public Class DmBaseLine
             m_err.SetError(ex)
         Catch ex As Exception
             m_err.SetError(20504, ex.Message)
+        Finally
+            m_sBaseLineName = ownName
+            m_iRepositoryId = ownRepositoryId
         End Try
     End Function
 

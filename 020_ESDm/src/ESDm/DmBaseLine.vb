@@ -418,6 +418,8 @@ Public Class DmBaseLine
     Public Function Delete(ByVal baseLineId As Integer) As Boolean
 
         m_err.Reset()
+        Dim ownName As String = ma_sBaseLineName
+        Dim ownRepositoryId As Integer = ma_iRepositoryId
         Try
 
             Dim params As cESParams
@@ -425,7 +427,7 @@ Public Class DmBaseLine
 
             params.SetInt(0, "BASELINE_ID", baseLineId)
             ' For an id other than the loaded one, the name is read first so the delete log shows
-            ' the right baseline. This overwrites this object's baseLineName and repositoryId.
+            ' the right baseline. This object's baseLineName and repositoryId are set back at the end.
             If baseLineId <> ma_iBaseLineId Then
                 Dim rs As IESRecordset
                 rs = m_oDba.SelectTable("ES_DMBASELINE", "BASELINE_NAME,REPOSITORY_ID", params)
@@ -460,6 +462,9 @@ Public Class DmBaseLine
             m_err.SetError(oEx)
         Catch ex As Exception
             m_err.SetError(20504, ex.Message)
+        Finally
+            ma_sBaseLineName = ownName
+            ma_iRepositoryId = ownRepositoryId
         End Try
         Return False
     End Function
