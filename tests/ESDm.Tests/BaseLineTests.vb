@@ -58,6 +58,7 @@ Public Class BaseLineTests
         Dim other As New DmBaseLine(st)
         other.Init(0, first.repositoryId)
         Assert.True(other.Delete(CInt(bl.Key)), other.ErrDescription)
+        Assert.Equal(first.repositoryId, other.repositoryId)
         Dim rs As IESRecordset = db.Dba().ExecQuery(String.Format("select REPOSITORY_ID from ES_DMLOG_DETAIL where OBJECT_ID = {0} and OBJECT_TYPE = {1} and OP_TYPE = {2}",
             bl.Key, CInt(CESENUM_DMLOG_OBJTYPE.kObjIsBaseLine), CInt(CESENUM_DMLOG_OPTYPE.kDmLogOpDelete)))
         Assert.Equal(1, rs.rowCount)
