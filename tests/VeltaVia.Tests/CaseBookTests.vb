@@ -122,6 +122,23 @@ Public Class CaseBookTests
         Assert.Equal(1L, CLng(db.ExecQuery("select count(*) from ESTAB_1 where kk = 'K1'").fields(0)))
     End Sub
 
+    ''' <summary>The file-field list ("category:field" pairs, as the book reads it from Rt_FillProp) names whole field
+    ''' ids: with "5:12" field 12 is a file field and field 1 stays a plain one, whose value the local update writes
+    ''' (FldIsBase64).</summary>
+    <Fact>
+    Public Sub FileFieldListNamesWholeFieldIds()
+        Dim book = NewBook("K1")
+        book.RtId = "R1"
+        book.WftId = 3
+        Dim db = LocalDb(book)
+        Exec(db, "create table Rt_FillProp (rtId varchar(20), fldsHasAuth varchar(50), fldsHasAutoIdBefsave varchar(50), " &
+             "IndexSpec varchar(50), fldIdsHasAutoIdBeforeSave varchar(50), fldsHasBarcodeBefSave varchar(50), TId int, FldsBase64 varchar(50))")
+        Exec(db, "insert into Rt_FillProp values ('R1', '*', '', '', '', '', 3, '5:12')")
+        CallStep(book, "Case_FillPropFromLocal_")
+        Assert.True(CBool(CallStep(book, "FldIsBase64", 12)))
+        Assert.False(CBool(CallStep(book, "FldIsBase64", 1)))
+    End Sub
+
     ''' <summary>Rows inserted at a print table's origin shift the entries after the origin, never the origin's own
     ''' (ExpandTable0's start, handed back in insertBase).</summary>
     <Fact>
