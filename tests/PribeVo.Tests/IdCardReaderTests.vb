@@ -94,6 +94,12 @@ Public Class IdCardReaderTests
     End Sub
 
     <Fact>
+    Public Sub GetReaderForm_OkAfterAFailedReadReturnsNothing()
+        PlaceCard("2", "03", "20350301", photo:=False)
+        Assert.Equal("", RunDialog("未能成功读取信息，请直接启动客户端，避免使用Excel登录客户端", Keys.Enter))
+    End Sub
+
+    <Fact>
     Public Sub ReadIDCard_MapsCodesAndLongTermValidity()
         PlaceCard("9", "99", "长期      ")
         File.WriteAllText(Path.Combine(m_sCard, "newadd.txt"), "北京市西城区某路2号", Encoding.Unicode)
