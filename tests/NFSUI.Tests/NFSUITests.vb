@@ -85,4 +85,19 @@ Public Class NFSUITests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ListMenusBringTheShownLogWindowForward()
+        Dim root As String = Nothing
+        Using host As New Form()
+            Dim ui As NFS_UI.NFSUI = Open(host, root)
+            ui.查看日志ToolStripMenuItem.PerformClick()
+            Dim history As NFS_UI.OperationRecord = Application.OpenForms.OfType(Of NFS_UI.OperationRecord)().Last()
+            ui.上传列表ToolStripMenuItem.PerformClick()
+            ui.下载列表ToolStripMenuItem.PerformClick()
+            ui.日志ToolStripMenuItem.PerformClick()
+            Assert.True(history.Visible)
+            history.Hide()
+        End Using
+    End Sub
+
 End Class
