@@ -251,6 +251,7 @@ Public Class Uo_BaseGraphic
                         ' selection. A click on an already-selected shape keeps the group, so the
                         ' whole group can be dragged.
                         If Not (_isControlKeyPressed) AndAlso Not (TryCast(_shapes.Item(i), CShape).Selected) Then
+                            _fisSelect = 0
                             For J As Integer = l To 1 Step -1
                                 If TryCast(_shapes.Item(J), CShape).Key <> TryCast(_shapes.Item(i), CShape).Key Then
                                     TryCast(_shapes.Item(J), CShape).InitShape()
@@ -272,7 +273,8 @@ Public Class Uo_BaseGraphic
                             TryCast(_shapes.Item(i), CShape).Selected = True
                             _currentS = TryCast(_shapes.Item(i), CShape).Key
                             ' This stores the 1-based index of the first shape selected since the
-                            ' last IniteAll, not a key. Align uses it as the reference shape.
+                            ' last IniteAll or plain click on an unselected shape, not a key. Align
+                            ' uses it as the reference shape.
                             If _fisSelect = 0 Then
                                 _fisSelect = i
                             End If
@@ -542,7 +544,9 @@ Public Class Uo_BaseGraphic
                         ' deselects the others. Only the clicked (Checked) shape stays selected.
                         If TryCast(_shapes.Item(i), CShape).Selected AndAlso Not _mouseMoved AndAlso Not _isControlKeyPressed Then
                             TryCast(_shapes.Item(i), CShape).InitShape()
-                            CurrentS = ""
+                            If CurrentS = TryCast(_shapes.Item(i), CShape).Key Then
+                                CurrentS = ""
+                            End If
                         End If
                     End If
                 Next
@@ -597,6 +601,9 @@ Public Class Uo_BaseGraphic
                 End If
 
             End With
+            If _lines.Contains(L.Key) Then
+                Throw New ArgumentException("Add failed. Duplicate key value supplied.")
+            End If
             'update shape's line attr
             If sKey = "" Then
                 ' A self-loop is registered once on its shape; otherwise both end shapes record
@@ -773,6 +780,16 @@ Public Class Uo_BaseGraphic
                     RemoveLine(sKey)
                 Next
             End If
+            For i = 1 To _shapes.Count
+                If TryCast(_shapes.Item(i), CShape).Key = key Then
+                    If i = _fisSelect Then
+                        _fisSelect = 0
+                    ElseIf i < _fisSelect Then
+                        _fisSelect -= 1
+                    End If
+                    Exit For
+                End If
+            Next
             _shapes.Remove(key)
             _currentS = ""
             DrawAll()
@@ -1476,6 +1493,8 @@ Public Class Uo_BaseGraphic
     ''' </summary>
     Public Sub SetBG(ByVal c As Integer)
         picGraphic.BackgroundImage = Nothing
+        DisposeBG()
+        _bgImgPath = Nothing
         picGraphic.BackColor = System.Drawing.Color.FromArgb(c)
     End Sub
     Public Sub SetBG(ByVal imgPath As String, ByVal imgLayout As CESEnum_BGImgLayout)
@@ -1485,6 +1504,12 @@ Public Class Uo_BaseGraphic
             ' The image is copied to a free name by appending "_1" until no file exists, and the
             ' copy is loaded. Image.FromFile keeps its file locked, so the user's file is not
             ' locked. Any failure is silently ignored.
+            picGraphic.BackgroundImage = Nothing
+            DisposeBG()
+            Try
+                If Not String.IsNullOrEmpty(_bgImgPath) AndAlso File.Exists(_bgImgPath) Then File.Delete(_bgImgPath)
+            Catch ex As Exception
+            End Try
             copyName = imgPath & "_1"
             While File.Exists(copyName)
                 copyName += "_1"
@@ -1492,9 +1517,9 @@ Public Class Uo_BaseGraphic
             File.Copy(imgPath, copyName)
             ' Layout value 5 is handled here by cropping; every other value is cast directly to
             ' the WinForms ImageLayout.
+            _bgImgPath = copyName
+            _bgImgLayout = imgLayout
             If imgLayout = 5 Then
-                _bgImgPath = copyName
-                _bgImgLayout = imgLayout
                 SetBGImgCut()
             Else
                 _bgImg = System.Drawing.Image.FromFile(copyName)
@@ -1586,7 +1611,7 @@ Public Class Uo_BaseGraphic
                 g.DrawImage(soureBmp, targetRect, cropRect, System.Drawing.GraphicsUnit.Pixel)
             End Using
             soureBmp.Dispose()
-            Return System.Drawing.Image.FromHbitmap(tempBmp.GetHbitmap)
+            Return tempBmp
         Catch ex As Exception
             Return Nothing
         Finally
