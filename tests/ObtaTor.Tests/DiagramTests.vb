@@ -80,4 +80,31 @@ Public Class DiagramTests
         Assert.False(g(a).Checked)
         Assert.NotEqual(before, g.Lines(ln).ToXml())
     End Sub
+
+    ''' <summary>A plain click (no drag) on one of several selected tasks leaves it the current one, alone selected; a plain click
+    ''' on an unselected task makes it the task that the ones Ctrl-clicked after it align to.</summary>
+    <Fact>
+    Public Sub APlainClickKeepsTheTaskCurrentAndMakesItTheAlignmentReference()
+        Dim g As New VeltaVia.ObtaTor.Uo_BaseGraphic()
+        Dim a As String = g.AddShape(40, 40, 7, "Start", "")
+        Dim b As String = g.AddShape(200, 200, 7, "Approve", "")
+        Dim c As String = g.AddShape(400, 400, 7, "End", "")
+        Dim pb As PictureBox = g.Graphic()
+        ' New tasks stay selected.
+        Mouse(pb, "OnMouseDown", MouseButtons.Left, 70, 70)
+        Mouse(pb, "OnMouseUp", MouseButtons.Left, 70, 70)
+        Assert.Equal(a, g.CurrentS)
+        Assert.Equal(1, g.SelCount())
+        ' A plain click on the second task, then a Ctrl-click on the third: the third aligns to the second.
+        Mouse(pb, "OnMouseDown", MouseButtons.Left, 230, 230)
+        Mouse(pb, "OnMouseUp", MouseButtons.Left, 230, 230)
+        Dim panel As Control = g.Controls.Find("Panel1", True)(0)
+        GetType(Control).GetMethod("OnPreviewKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, {New PreviewKeyDownEventArgs(Keys.ControlKey)})
+        Mouse(pb, "OnMouseDown", MouseButtons.Left, 430, 430)
+        Mouse(pb, "OnMouseUp", MouseButtons.Left, 430, 430)
+        Dim x As Single = g(b).X
+        g.Align(VeltaVia.CShape.CESEnum_MoveDir.Left)
+        Assert.Equal(x, g(b).X)
+        Assert.Equal(x, g(c).X)
+    End Sub
 End Class
