@@ -123,4 +123,16 @@ Public Class DialogTests
         doc.LoadXml(xml)
         Assert.NotNull(doc.SelectSingleNode("cellstyles/cellstyle[@target='B2']/borders/border[@position='Left']"))
     End Sub
+
+    <Fact>
+    Public Sub CellFormatGivesANewTargetTheDefaultBorderBesideOtherCellsStyles()
+        Dim f As New ExcelUi.frmAdm_CaseFldCellFormat()
+        WhenShown(f, Sub() Find(Of Button)(f, "btnOk").PerformClick())
+        Dim xml As String = "<cellstyles><cellstyle target='A1'><font font='1' /></cellstyle></cellstyles>"
+        Assert.Equal(DialogResult.OK, f.ShowAndReturn("B2", xml))
+        Dim doc As New XmlDocument()
+        doc.LoadXml(xml)
+        Assert.NotNull(doc.SelectSingleNode("cellstyles/cellstyle[@target='A1']/font"))
+        Assert.Equal(4, doc.SelectNodes("cellstyles/cellstyle[@target='B2']/borders/border").Count)
+    End Sub
 End Class
