@@ -43,7 +43,8 @@ Public Class ListDropdownTests
 
     ''' <summary>Shows the drop-down as a cell shows it and runs act on it once it is on screen.</summary>
     Private Shared Function Drop(listFill As String, multi As Boolean, act As Action(Of Form), ByRef items As String(,),
-                                 Optional mergeFill As Boolean = False, Optional separator As String = "") As DialogResult
+                                 Optional mergeFill As Boolean = False, Optional separator As String = "",
+                                 Optional list As ESStdList = Nothing) As DialogResult
         Dim f As New ObtaTor.frmRun_ListDropdown()
         Dim t As New Timer() With {.Interval = 100}
         AddHandler t.Tick, Sub()
@@ -61,7 +62,7 @@ Public Class ListDropdownTests
                                End Try
                            End Sub
         t.Start()
-        Return f.ShowAndReturn(100, 100, 120, 20, "", "", "", "", "", listFill, multi, "", "", DeptList(), items, -1, mergeFill, separator)
+        Return f.ShowAndReturn(100, 100, 120, 20, "", "", "", "", "", listFill, multi, "", "", If(list, DeptList()), items, -1, mergeFill, separator)
     End Function
 
     Private Shared Sub ClickRow(grd As Ocx11.MyGrid, row As Integer)
@@ -98,5 +99,27 @@ Public Class ListDropdownTests
                      End Sub, items, True, ";")
         Assert.Equal(DialogResult.OK, r)
         Assert.Equal({"D1;D3"}, items.Cast(Of String)())
+    End Sub
+
+    <Fact>
+    Public Sub ANumberTypedWithAGroupSeparatorNarrowsTheRowsAsText()
+        Dim l As New ESStdList() With {.ExpSpec = "<spec sql=""select DeptId as [Id], DeptName as [Name] from ES_Dept where DeptId between 7601 and 7603"" />"}
+        l.Ds.DtId = 7601
+        l.AddListFld(New CESType_ListFld() With {.FldId = 1, .FldName = "DeptId", .DispName = "Id", .BaseType = CESEnum_BaseType.esBaseTypeNum})
+        l.AddListFld(New CESType_ListFld() With {.FldId = 2, .FldName = "DeptName", .DispName = "Name"})
+        Dim items As String(,) = Nothing
+        Dim shownRows As Integer = -1
+        Dim err As Exception = Nothing
+        Drop("2->9", False,
+             Sub(f)
+                 Try
+                     Find(Of Control)(f, "txtFilter").Text = "7,602"
+                     shownRows = Find(Of Ocx11.MyGrid)(f, "grd").RowCount
+                 Catch ex As Exception
+                     err = ex
+                 End Try
+             End Sub, items, list:=l)
+        Assert.Null(err)
+        Assert.Equal(0, shownRows)
     End Sub
 End Class
