@@ -58,6 +58,21 @@ Public Class CaseBookTests
         Assert.Equal(2, CInt(rows(1, 0)))
     End Sub
 
+    ''' <summary>A cross table's filled cells are stored, one row each with its rn and cn, and its empty cells are not
+    ''' (Xl_getArrVForBatchIns_x_, as Xl_2_localDb_nx writes a cross table).</summary>
+    <Fact>
+    Public Sub CrossTableStoresItsFilledCells()
+        Dim book = NewBook("K1")
+        Dim db = LocalDb(book)
+        Exec(db, "create table ESTAB_6 (kk varchar(50), rn int, cn int, f1 varchar(50))")
+        Dim vs(2, 2) As Object
+        vs(1, 1) = "a" : vs(1, 2) = "" : vs(2, 1) = Nothing : vs(2, 2) = "b"
+        CallStep(book, "Xl_getArrVForBatchIns_x_", "ESTAB_6", vs, New XlField With {.LocalName = "f1", .BaseType = CESEnum_BaseType.E_BT_text}, db, False)
+        Dim rows = CType(db.ExecQuery("select rn, cn, f1 from ESTAB_6 where kk = 'K1' order by rn").GetRows(), Object(,))
+        Assert.Equal(2, rows.GetLength(1))
+        Assert.Equal({"1", "1", "a", "2", "2", "b"}, {rows(0, 0), rows(1, 0), rows(2, 0), rows(0, 1), rows(1, 1), rows(2, 1)}.Select(Function(o) CStr(o)))
+    End Sub
+
     ''' <summary>Rows may not be deleted where a by-column table's field lies inside the deleted block (CanDeleteRC).</summary>
     <Fact>
     Public Sub DeletingRowsAroundAByColumnFieldIsRefused()
