@@ -73,6 +73,19 @@ Public Class CaseBookTests
         Assert.Equal({"1", "1", "a", "2", "2", "b"}, {rows(0, 0), rows(1, 0), rows(2, 0), rows(0, 1), rows(1, 1), rows(2, 1)}.Select(Function(o) CStr(o)))
     End Sub
 
+    ''' <summary>Hashing a field's zipped files leaves the archive free to be opened alone again (ComputeMd5, as
+    ''' PreSave hashes a multi-file field).</summary>
+    <Fact>
+    Public Sub HashedArchiveIsReleased()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".zip")
+        Using zs As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(IO.File.Create(path))
+            zs.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry("a.txt"))
+            zs.Write({1, 2, 3}, 0, 3)
+        End Using
+        Assert.Equal(32, NewBook("K1").ComputeMd5(path, True).Length)
+        IO.File.Open(path, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
+    End Sub
+
     ''' <summary>Rows may not be deleted where a by-column table's field lies inside the deleted block (CanDeleteRC).</summary>
     <Fact>
     Public Sub DeletingRowsAroundAByColumnFieldIsRefused()
