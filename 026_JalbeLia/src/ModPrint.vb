@@ -52,14 +52,14 @@ Friend Module ModPrint
     ''' </summary>
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> Structure FORM_INFO_1
         Dim flags As Int32
-        Dim pName As Int32
+        Dim pName As IntPtr
         Dim Size As SIZEL
         Dim ImageableArea As RECTL
     End Structure
 
     ''' <summary>
-    ''' Keeps the form name inline as 50 chars, not as an address, so the whole record can be copied
-    ''' into a byte buffer for AddForm.
+    ''' Keeps the form name inline as 50 chars, not as an address; AddForm gets a FORM_INFO_1 built
+    ''' from it whose pName points at the name.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> Structure sFORM_INFO_1
         Dim flags As Int32
@@ -170,7 +170,7 @@ Friend Module ModPrint
             'There are some paper defined
             ReDim aForm_Buf(Cbneeded)
             'Redim aForm_Size to hold all papers
-            ReDim aForm_Size(Cbneeded / Len(iForm))
+            ReDim aForm_Size(Cbneeded / Marshal.SizeOf(iForm))
             lRes = EnumForms(hPrinter, 1, aForm_Buf(0), Cbneeded, Cbneeded, glNumForms)
             'turn aForm_Buf into array of FORM_INFO_1 aForm_Size
             CopyMemory(aForm_Size(0), aForm_Buf(0), Cbneeded)
@@ -255,7 +255,7 @@ Error_Handler:
         ' The spooler reads a FORM_INFO_1 whose pName points at the name text.
         Dim info As FORM_INFO_1
         Dim pNameAddr As IntPtr = Marshal.StringToHGlobalAnsi(formName)
-        info.pName = pNameAddr.ToInt32()
+        info.pName = pNameAddr
         info.Size = newForm.Size
         info.ImageableArea = newForm.ImageableArea
         ReDim pBuff(Marshal.SizeOf(info) - 1)
