@@ -316,4 +316,22 @@ Public Class AddinTests
         Assert.Equal("1", web.SelectSingleNode("/WebContent/fs/fm/rcs/rc[@r1='2'][@c1='2']/@deep").Value)
         Assert.Equal("2", web.SelectSingleNode("/WebContent/fs/fm/rcs/rc[@r1='3'][@c1='2']/@deep").Value)
     End Sub
+
+    ''' <summary>A sheet whose name holds an apostrophe, as names often do, gets its attributes in the web XML, and so does
+    ''' the sheet after it.</summary>
+    <Fact>
+    Public Sub ASheetNamedWithAnApostropheGetsItsAttributes()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim wb = xl.Workbooks.Add()
+        Dim sh = CType(wb.Worksheets(1), Excel.Worksheet)
+        sh.Name = "Bob's"
+        CType(wb.Worksheets.Add(After:=sh), Excel.Worksheet).Name = "Other"
+        Dim xml As String = "", errMsg As String = ""
+        Assert.True(tmp_createWebContent(xml, "<bk><sh n=""Bob's""/><sh n=""Other""/></bk>", "", "", errMsg), errMsg)
+        Dim web As New Xml.XmlDocument()
+        web.LoadXml(xml)
+        Assert.NotNull(web.SelectSingleNode("/WebContent/bk/sh[@n=""Bob's""]/att/standard"))
+        Assert.NotNull(web.SelectSingleNode("/WebContent/bk/sh[@n='Other']/att/standard"))
+    End Sub
 End Class
