@@ -334,4 +334,22 @@ Public Class AddinTests
         Assert.NotNull(web.SelectSingleNode("/WebContent/bk/sh[@n=""Bob's""]/att/standard"))
         Assert.NotNull(web.SelectSingleNode("/WebContent/bk/sh[@n='Other']/att/standard"))
     End Sub
+
+    ''' <summary>A conditional format's A1 reference to a column whose letters begin with R is read as that cell.</summary>
+    <Fact>
+    Public Sub AConditionalFormatReadsAColumnBeginningWithR()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim sh = CType(xl.Workbooks.Add().Worksheets(1), Excel.Worksheet)
+        sh.Range("B2").Value = 1
+        sh.Range("B2").FormatConditions.Add(CESFormatConditionType.CESExpression, Formula1:="=R1>0")
+        Dim xml As String = "", errMsg As String = ""
+        Assert.True(tmp_createWebContent(xml, "<bk><sh n=""" & sh.Name & """/></bk>", "", "", errMsg), errMsg)
+        Dim web As New Xml.XmlDocument()
+        web.LoadXml(xml)
+        ' The reference is marked in the formula and its cell listed.
+        Dim fm = CType(web.SelectSingleNode("//fcsall/fcs/fc/fm"), Xml.XmlElement)
+        Assert.Equal("{R1}>0", fm.GetAttribute("txt1"))
+        Assert.NotNull(fm.SelectSingleNode("pc"))
+    End Sub
 End Class
