@@ -352,4 +352,21 @@ Public Class AddinTests
         Assert.Equal("{R1}>0", fm.GetAttribute("txt1"))
         Assert.NotNull(fm.SelectSingleNode("pc"))
     End Sub
+
+    ''' <summary>A field whose formula cell is merged across its columns gives its formula once.</summary>
+    <Fact>
+    Public Sub AFieldMergedAcrossColumnsGivesItsFormulaOnce()
+        Dim addIn As COMAddIn = Nothing
+        Dim xl = StartHost(addIn)
+        Dim sh = CType(xl.Workbooks.Add().Worksheets(1), Excel.Worksheet)
+        sh.Range("B1").Value = 12
+        sh.Range("B2:D2").Merge()
+        sh.Range("B2").Formula = "=B1*2"
+        Dim xml As String = "", errMsg As String = ""
+        Assert.True(tmp_createWebContent(xml, "<bk><sh n=""" & sh.Name & """/></bk>",
+                                         "<tabs><t sh=""1"" s=""3""><f r1=""2"" c1=""2"" r2=""2"" c2=""4"" hm=""0"" i=""1""/></t></tabs>", "", errMsg), errMsg)
+        Dim web As New Xml.XmlDocument()
+        web.LoadXml(xml)
+        Assert.Equal(1, web.SelectNodes("/WebContent/fs/fm[txt='=R[-1]C*2']").Count)
+    End Sub
 End Class
