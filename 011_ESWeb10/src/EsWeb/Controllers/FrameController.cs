@@ -15,10 +15,7 @@ namespace EsWeb.Controllers
 		[Auth("AuthAdmin")]
 		public ApiResult GetSubjects()
 		{
-			int num = -1;
-			int userId = UserId;
-			int readonlyType = 0;
-			cBOs allBOsForDesigner = GetAllBOsForDesigner(num, userId, readonlyType, new CESEnum_objType[]
+			cBOs allBOsForDesigner = GetAllBOsForDesigner(-1, UserId, 0, new CESEnum_objType[]
 			{
 				CESEnum_objType.objBanner
 			});
@@ -84,11 +81,9 @@ namespace EsWeb.Controllers
 				{
 					','
 				}, StringSplitOptions.RemoveEmptyEntries);
-				int num = this.UserId;
-				flag = array.Contains(num.ToString());
+				flag = array.Contains(this.UserId.ToString());
 			}
-			bool flag2 = !flag && this.st.loginInfo.isAuthAdmin;
-			if (flag2)
+			if (!flag && this.st.loginInfo.isAuthAdmin)
 			{
 				return Api(new
 				{
@@ -109,8 +104,7 @@ namespace EsWeb.Controllers
 			}
 			MenuItem root = new MenuItem();
 			cBOs cBOs = null;
-			bool flag3 = !it.BuiltIn;
-			if (flag3)
+			if (!it.BuiltIn)
 			{
 				cBOs = this.GetAllSubjectObj();
 				List<ESTmpClass> tmpClasses = this.GetTmpClasses();
@@ -135,8 +129,7 @@ namespace EsWeb.Controllers
 							int j;
 							for (j = 0; j < menuItem.Children.Count; j++)
 							{
-								bool flag4 = menuItem.Children[j].Type != "F";
-								if (flag4)
+								if (menuItem.Children[j].Type != "F")
 								{
 									break;
 								}
@@ -149,8 +142,7 @@ namespace EsWeb.Controllers
 					menuItem.Data = item.Path;
 					foreach (cBO bo in cBOs)
 					{
-						bool flag5 = bo.ClassId == item.ClassId;
-						if (flag5)
+						if (bo.ClassId == item.ClassId)
 						{
 							menuItem.Children.Add(this.MakeMenuItem(bo));
 						}
@@ -168,11 +160,9 @@ namespace EsWeb.Controllers
 				};
 				foreach (cBO bo in cBOs)
 				{
-					bool flag6 = bo.ClassId == 0;
-					if (flag6)
+					if (bo.ClassId == 0)
 					{
-						bool flag7 = bo.ObjType == CESEnum_objType.objMap;
-						if (flag7)
+						if (bo.ObjType == CESEnum_objType.objMap)
 						{
 							menuItem4.Children.Add(this.MakeMenuItem(bo));
 						}
@@ -182,13 +172,11 @@ namespace EsWeb.Controllers
 						}
 					}
 				}
-				bool flag8 = menuItem4.Children.Count > 0;
-				if (flag8)
+				if (menuItem4.Children.Count > 0)
 				{
 					root.Children.Insert(0, menuItem4);
 				}
-				bool flag9 = menuItem3.Children.Count > 0;
-				if (flag9)
+				if (menuItem3.Children.Count > 0)
 				{
 					root.Children.Insert(0, menuItem3);
 				}
@@ -241,8 +229,7 @@ namespace EsWeb.Controllers
 		{
 			cESBannerRepo esbannerRepo = new cESBannerRepo();
 			esbannerRepo.Connect(this.st, "", "");
-			bool flag = !esbannerRepo.SetOrder(ids);
-			if (flag)
+			if (!esbannerRepo.SetOrder(ids))
 			{
 				this.EchoError(esbannerRepo);
 			}
@@ -255,15 +242,13 @@ namespace EsWeb.Controllers
 			cESBannerRepo esbannerRepo = new cESBannerRepo();
 			esbannerRepo.Connect(this.st, "", "");
 			cESBanner it = esbannerRepo.GetOne(id);
-			bool flag = it == null;
-			if (flag)
+			if (it == null)
 			{
 				this.EchoError(esbannerRepo);
 			}
 			it.BannerName = name;
 			this.UpdSubjectAuth(it, auths);
-			bool flag2 = !esbannerRepo.Update(ref it);
-			if (flag2)
+			if (!esbannerRepo.Update(ref it))
 			{
 				this.EchoError(esbannerRepo);
 			}
@@ -274,8 +259,7 @@ namespace EsWeb.Controllers
 		{
 			cESBannerRepo esbannerRepo = new cESBannerRepo();
 			esbannerRepo.Connect(this.st, "", "");
-			bool flag = !esbannerRepo.Delete(id);
-			if (flag)
+			if (!esbannerRepo.Delete(id))
 			{
 				this.EchoError(esbannerRepo);
 			}
@@ -285,8 +269,7 @@ namespace EsWeb.Controllers
 		private void UpdSubjectAuth(cESBanner it, List<FrameController.AuthItemParam> auths)
 		{
 			it.BaseObj.Acl.Clear();
-			bool flag = auths == null;
-			if (!flag)
+			if (auths != null)
 			{
 				foreach (FrameController.AuthItemParam i in auths)
 				{
@@ -294,8 +277,7 @@ namespace EsWeb.Controllers
 					{
 						AuthBy = i.AuthBy
 					};
-					bool flag2 = i.AuthBy == 1;
-					if (flag2)
+					if (i.AuthBy == 1)
 					{
 						item.UserId = i.Id;
 						item.UserName = i.Name;
@@ -306,8 +288,7 @@ namespace EsWeb.Controllers
 						item.RoleName = i.Name;
 						item.DeptIds = i.DeptIds;
 						item.DeptNames = i.DeptNames;
-						bool flag3 = !string.IsNullOrEmpty(i.DeptIds);
-						if (flag3)
+						if (!string.IsNullOrEmpty(i.DeptIds))
 						{
 							item.DeptScope = 1;
 						}
@@ -322,13 +303,11 @@ namespace EsWeb.Controllers
 			cESBannerRepo esbannerRepo = new cESBannerRepo();
 			esbannerRepo.Connect(this.st, "", "");
 			cESBanner it = (id == 0) ? new cESBanner() : esbannerRepo.GetOne(id);
-			bool flag = it == null;
-			if (flag)
+			if (it == null)
 			{
 				this.EchoError(esbannerRepo);
 			}
-			bool flag2 = !it.BuiltIn;
-			if (flag2)
+			if (!it.BuiltIn)
 			{
 				it.BannerName = name;
 				it.ShowLeftTree = showLeftTree;
@@ -345,11 +324,9 @@ namespace EsWeb.Controllers
 						FilterFldId = i.FilterFldId
 					});
 				}
-				bool flag3 = Enumerable.Count<FrameController.DesignAuthParam>(from t in designers
+				if (Enumerable.Count<FrameController.DesignAuthParam>(from t in designers
 				where t.Id == this.UserId
-				select t) == 0;
-				bool flag4 = flag3;
-				if (flag4)
+				select t) == 0)
 				{
 					designers.Add(new FrameController.DesignAuthParam
 					{
@@ -370,19 +347,16 @@ namespace EsWeb.Controllers
 				it.BaseObj.LogoPath = (string.IsNullOrEmpty(logoPath) ? "" : Util.DeDynamicImgPath(logoPath));
 			}
 			this.UpdSubjectAuth(it, auths);
-			bool flag5 = it.BannerId == 0;
-			if (flag5)
+			if (it.BannerId == 0)
 			{
-				bool flag6 = !esbannerRepo.Add(ref it);
-				if (flag6)
+				if (!esbannerRepo.Add(ref it))
 				{
 					this.EchoError(esbannerRepo);
 				}
 			}
 			else
 			{
-				bool flag7 = !esbannerRepo.Update(ref it);
-				if (flag7)
+				if (!esbannerRepo.Update(ref it))
 				{
 					this.EchoError(esbannerRepo);
 				}
@@ -400,8 +374,7 @@ namespace EsWeb.Controllers
 				cESQry one = esqryRepo.GetOne(int.Parse(id), true, 0, false);
 				foreach (cESQryFld i in one.Flds)
 				{
-					bool flag = i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate;
-					if (flag)
+					if (i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate)
 					{
 						dictionary.Add(i.FldId, string.Format("{0}.{1}", one.Ds.DtName, i.FldName));
 					}
@@ -410,8 +383,7 @@ namespace EsWeb.Controllers
 				{
 					foreach (cESQryFld i3 in i2.Flds)
 					{
-						bool flag2 = i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate;
-						if (flag2)
+						if (i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate)
 						{
 							dictionary.Add(i3.FldId, string.Format("{0}.{1}", one.Ds.DtName, i3.FldName));
 						}
@@ -430,11 +402,9 @@ namespace EsWeb.Controllers
 				{
 					foreach (ESRtField i5 in i4.Fields)
 					{
-						bool flag3 = !i5.IsVirtual;
-						if (flag3)
+						if (!i5.IsVirtual)
 						{
-							bool flag4 = i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate;
-							if (flag4)
+							if (i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate)
 							{
 								dictionary.Add(i5.Id, string.Format("{0}.{1}", i4.Name, i5.Name));
 							}
@@ -459,30 +429,25 @@ namespace EsWeb.Controllers
 			cESBannerRepo esbannerRepo = new cESBannerRepo();
 			esbannerRepo.Connect(this.st, "", "");
 			cESBanner it = esbannerRepo.GetOne(id);
-			bool flag = it == null;
-			if (flag)
+			if (it == null)
 			{
 				this.EchoError(esbannerRepo);
 			}
 			bool flag2 = false;
-			bool flag3 = it.BaseObj.DesignAcl.Exists((cBODesignAci t) => t.DesignerId == this.st.loginInfo.userId);
-			if (flag3)
+			if (it.BaseObj.DesignAcl.Exists((cBODesignAci t) => t.DesignerId == this.st.loginInfo.userId))
 			{
 				flag2 = true;
 			}
-			bool flag4 = !flag2;
-			if (flag4)
+			if (!flag2)
 			{
 				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
 				{
 					','
 				}, StringSplitOptions.RemoveEmptyEntries);
-				int num = this.UserId;
-				flag2 = array.Contains(num.ToString());
+				flag2 = array.Contains(this.UserId.ToString());
 			}
-			bool flag5 = !flag2 || it.BuiltIn;
 			ApiResult result;
-			if (flag5)
+			if (!flag2 || it.BuiltIn)
 			{
 				result = Api();
 			}
@@ -505,8 +470,7 @@ namespace EsWeb.Controllers
 					fltName = t.FilterFldName
 				};
 				string text = "";
-				bool flag6 = it.StdId != 0;
-				if (flag6)
+				if (it.StdId != 0)
 				{
 					ESFillStdRepo esfillStdRepo = new ESFillStdRepo();
 					esfillStdRepo.Connect(this.st, "", "");
@@ -514,8 +478,7 @@ namespace EsWeb.Controllers
 					{
 						Id = it.StdId.ToString()
 					});
-					bool flag7 = all.Count == 1;
-					if (flag7)
+					if (all.Count == 1)
 					{
 						text = all[0].Name;
 					}
@@ -539,8 +502,7 @@ namespace EsWeb.Controllers
 			cESBannerRepo esbannerRepo = new cESBannerRepo();
 			esbannerRepo.Connect(this.st, "", "");
 			cESBanner it = esbannerRepo.GetOne(id);
-			bool flag = it == null;
-			if (flag)
+			if (it == null)
 			{
 				this.EchoError(esbannerRepo);
 			}
@@ -558,14 +520,12 @@ namespace EsWeb.Controllers
 				foreach (cESBannerItem obj in it.Items)
 				{
 					FrameController.SubjectItemParam subjectItemParam = items.Find((FrameController.SubjectItemParam t) => t.Id == obj.ObjId);
-					bool flag2 = subjectItemParam != null;
-					if (flag2)
+					if (subjectItemParam != null)
 					{
 						obj.FilterFldId = subjectItemParam.FilterFldId;
 					}
 				}
-				bool flag3 = !esbannerRepo.Update(ref it);
-				if (flag3)
+				if (!esbannerRepo.Update(ref it))
 				{
 					this.EchoError(esbannerRepo);
 				}
@@ -590,8 +550,7 @@ namespace EsWeb.Controllers
 			WebSetting arg = string.IsNullOrEmpty(one.WebSetting) ? new WebSetting() : JsonConvert.DeserializeObject<WebSetting>(one.WebSetting);
 			upd(arg);
 			one.WebSetting = JsonConvert.SerializeObject(arg);
-			bool flag = !eshomeRepo.Save(one, false, false, false);
-			if (flag)
+			if (!eshomeRepo.Save(one, false, false, false))
 			{
 				this.EchoError(eshomeRepo);
 			}
@@ -689,15 +648,13 @@ namespace EsWeb.Controllers
 			ApiResult result = this.SaveWebSetting(delegate(WebSetting setting)
 			{
 				setting.Layout.Title = layout.Title;
-				bool flag = layout.Icon == null;
-				if (flag)
+				if (layout.Icon == null)
 				{
 					setting.Layout.Icon = "";
 				}
 				else
 				{
-					bool flag2 = !string.IsNullOrEmpty(layout.Icon) && !layout.Icon.StartsWith("data:image");
-					if (flag2)
+					if (!string.IsNullOrEmpty(layout.Icon) && !layout.Icon.StartsWith("data:image"))
 					{
 						string filename = Util.MapPath("~/" + layout.Icon);
 						if (this.IsUnderAppRoot(filename))
@@ -737,12 +694,10 @@ namespace EsWeb.Controllers
 			esSysSettingRepo.Connect(this.st, "", "");
 			cESSysSetting option = esSysSettingRepo.GetOption(false);
 			List<Ad> list = null;
-			bool flag = !string.IsNullOrEmpty(option.Ads);
-			if (flag)
+			if (!string.IsNullOrEmpty(option.Ads))
 			{
 				list = JsonConvert.DeserializeObject<List<Ad>>(option.Ads);
-				bool flag2 = list != null && list.Count > 0;
-				if (flag2)
+				if (list != null && list.Count > 0)
 				{
 					list = (from t in list
 					where t.View == 1
