@@ -70,20 +70,20 @@ namespace EsWeb.Controllers
 			{
 				this.EchoError(esbannerRepo);
 			}
-			bool flag = id == 0;
+			bool isDesigner = id == 0;
 			if (it.BaseObj.DesignAcl.Exists((cBODesignAci t) => t.DesignerId == this.st.loginInfo.userId))
 			{
-				flag = true;
+				isDesigner = true;
 			}
-			if (!flag)
+			if (!isDesigner)
 			{
 				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
 				{
 					','
 				}, StringSplitOptions.RemoveEmptyEntries);
-				flag = array.Contains(this.UserId.ToString());
+				isDesigner = array.Contains(this.UserId.ToString());
 			}
-			if (!flag && this.st.loginInfo.isAuthAdmin)
+			if (!isDesigner && this.st.loginInfo.isAuthAdmin)
 			{
 				return Api(new
 				{
@@ -433,21 +433,21 @@ namespace EsWeb.Controllers
 			{
 				this.EchoError(esbannerRepo);
 			}
-			bool flag2 = false;
+			bool isDesigner = false;
 			if (it.BaseObj.DesignAcl.Exists((cBODesignAci t) => t.DesignerId == this.st.loginInfo.userId))
 			{
-				flag2 = true;
+				isDesigner = true;
 			}
-			if (!flag2)
+			if (!isDesigner)
 			{
 				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
 				{
 					','
 				}, StringSplitOptions.RemoveEmptyEntries);
-				flag2 = array.Contains(this.UserId.ToString());
+				isDesigner = array.Contains(this.UserId.ToString());
 			}
 			ApiResult result;
-			if (!flag2 || it.BuiltIn)
+			if (!isDesigner || it.BuiltIn)
 			{
 				result = Api();
 			}
