@@ -538,7 +538,7 @@ namespace EsWeb.Controllers
             name = t.Name,
             type = t.StdType,
             builtIn = t.BuiltIn,
-            builtInId = (int)t.BuiltInId,
+            builtInId = t.BuiltInId,
             classFullName = t.ClassFullName,
             classId = t.ClassId,
             createdBy = t.CreUName,

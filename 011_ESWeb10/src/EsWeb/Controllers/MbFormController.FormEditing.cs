@@ -276,8 +276,8 @@ namespace EsWeb.Controllers
                 {
                     listTitleFldName = fldName;
                 }
-                val = dt.FldValue(rtfId, (int)idx);
-                txt = dt.GetFldUiProp(rtfId, (int)idx).Txt;
+                val = dt.FldValue(rtfId, idx);
+                txt = dt.GetFldUiProp(rtfId, idx).Txt;
                 if ( string.IsNullOrEmpty( txt ) )
                 {
                     txt = val;

@@ -241,7 +241,7 @@ namespace EsWeb.Controllers
                                 // and grid value rows are built only when their field lists are
                                 // non-empty, so itemsInList and itemsInGrid are either empty or
                                 // hold MaxRn entries.
-                                for (int i = 0; i < (int)ft.MaxRn; i++)
+                                for (int i = 0; i < ft.MaxRn; i++)
                                 {
                                     gridItems.Add(InitRangeItems(rng.Items, ft, tab, fm, triggers, chartRepo, newCase, i, false, null, locs));//所谓空单元格。对应行里的每个字段值
 

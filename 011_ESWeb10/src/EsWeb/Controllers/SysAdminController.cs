@@ -1869,7 +1869,7 @@ namespace EsWeb.Controllers
                 if(dbmsType != -1)
                 {
                     if(!dictAll.ContainsKey(dbmsType))
-                        dictAll.Add((int)dbmsType,new List<string>());
+                        dictAll.Add(dbmsType,new List<string>());
                     dictAll[dbmsType].Add(driveName);
                 }
             }

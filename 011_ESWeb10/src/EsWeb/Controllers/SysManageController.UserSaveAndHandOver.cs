@@ -153,7 +153,7 @@ namespace EsWeb.Controllers
             string errMsg = "";
             if (!CheckOtpAuth(ref oUser, ref errMsg, optAuth, txtOTPAuth, oHome.UseOtpAuth))
             {
-                return Api(-1, (int)-3001 + ":" + errMsg);
+                return Api(-1, -3001 + ":" + errMsg);
             }
 
             if (oUser.DeptId != 0)
@@ -162,7 +162,7 @@ namespace EsWeb.Controllers
                 ESDept oDeptTMP = oDeptRepo.GetOne(oUser.DeptId);
                 if (oDeptRepo.ErrNumber != 0)
                 {
-                    return Api(-1, (int)-3001 + ":" + errMsg);
+                    return Api(-1, -3001 + ":" + errMsg);
                 }
                 oUser.DeptNo = oDeptTMP.No;
                 oUser.DeptFullName = oDeptTMP.FullName;
@@ -359,7 +359,7 @@ namespace EsWeb.Controllers
             string errMsg = "";
             if (!CheckOtpAuth(ref oUser, ref errMsg))
             {
-                return Api(-1, (int)-3001 + ":" + errMsg);
+                return Api(-1, -3001 + ":" + errMsg);
             }
 
             if (oUser.DeptId != 0)
@@ -368,7 +368,7 @@ namespace EsWeb.Controllers
                 ESDept oDeptTMP = oDeptRepo.GetOne(oUser.DeptId);
                 if (oDeptRepo.ErrNumber != 0)
                 {
-                    return Api(-1, (int)-3001 + ":" + errMsg);
+                    return Api(-1, -3001 + ":" + errMsg);
                 }
                 oUser.DeptNo = oDeptTMP.No;
                 oUser.DeptFullName = oDeptTMP.FullName;

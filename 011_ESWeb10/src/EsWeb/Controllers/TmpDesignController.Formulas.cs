@@ -601,7 +601,7 @@ namespace EsWeb.Controllers
                             // The displayed path uses the names from the XML attributes, while the
                             // type data comes from the field found by id.
                             sSrc = sDynamicMessage + "." + Util.GetAttribute(dsnode, "name") + "." + Util.GetAttribute(fld, "name");
-                            ESRtField f1 = (ESRtField)rtts.FindFld(ConvertHelper.ToInt32(Util.GetAttribute(fld, "id")));
+                            ESRtField f1 = rtts.FindFld(ConvertHelper.ToInt32(Util.GetAttribute(fld, "id")));
                             CESEnum_BaseType iBaseType = f1.BaseType;
                             Pubfunc.f_appItemToList(sSrc + ":" + iBaseType.ToString() + ":" + f1.StdId //明细表域
                             + ":" + (int)f1.StdType + ":" + f1.Id, ref sInputs, ",", false);

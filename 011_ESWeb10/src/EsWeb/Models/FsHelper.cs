@@ -70,7 +70,7 @@ namespace EsWeb.Models
                 // treated as carrying a code field.
                 if (result.Contains("code"))
                 {
-                    if ((int)jo["code"] == (int)0)
+                    if ((int)jo["code"] == 0)
                     {
                         // 解析并赋值信息                        
                         m_sTenantAccessToken = jo["tenant_access_token"].ToString();
@@ -157,7 +157,7 @@ namespace EsWeb.Models
                 JObject jo = JObject.Parse(result);
                 if (result.Contains("code"))
                 {
-                    if ((int)jo["code"] == (int)0)
+                    if ((int)jo["code"] == 0)
                     {
                         // 解析并赋值信息                        
                         m_sUserAccessToken = jo["access_token"].ToString();

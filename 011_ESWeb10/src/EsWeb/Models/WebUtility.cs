@@ -214,7 +214,7 @@ namespace EsWeb.Models
                 catch (Exception) { 
                 }
 
-                System.Net.WebRequest req = System.Net.WebRequest.Create(url) as System.Net.WebRequest;
+                System.Net.WebRequest req = System.Net.WebRequest.Create(url);
                 req.Method = "POST";
                 byte[] sendData = null;
                 req.ContentType = contentType;
@@ -287,7 +287,7 @@ namespace EsWeb.Models
             catch (Exception) { 
             }
 
-            System.Net.WebRequest req = System.Net.WebRequest.Create(url) as System.Net.WebRequest;
+            System.Net.WebRequest req = System.Net.WebRequest.Create(url);
             req.Method = "GET";
             req.ContentType = contentType;
             // An empty proxy server setting means a direct connection.

@@ -413,7 +413,7 @@ namespace EsWeb.WebService
             }
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(xmlContent);
-            XmlElement importXeltek = (XmlElement)doc.DocumentElement;
+            XmlElement importXeltek = doc.DocumentElement;
 
             //要用另一个Dba
             try

@@ -1046,7 +1046,7 @@ namespace EsWeb.Utility.ESWebCore
             XmlElement oNodeTitle = axisNode.SelectSingleNode("title") as XmlElement;
             if (oNodeTitle != null && oNodeTitle.HasAttribute("caption"))
             {
-                axis.Title = (oNodeTitle.Attributes["caption"] as XmlAttribute).Value;
+                axis.Title = oNodeTitle.Attributes["caption"].Value;
 
                 if (axisNode.SelectSingleNode("Font") != null)
                 {

@@ -293,7 +293,7 @@ namespace EsWeb.Utility.ESWebCore
             // trimmed rows or cols throws KeyNotFoundException.
             Func<cell, int, int, Size> getSize = (c, r, C) =>
             {
-                int w = (int)colWidths[C], h = (int)rowHeights[r];
+                int w = colWidths[C], h = rowHeights[r];
                 int colSpan = 0, rowSpan = 0;
                 if (!string.IsNullOrEmpty(c.colSpan))
                 {
@@ -308,14 +308,14 @@ namespace EsWeb.Utility.ESWebCore
                 {
                     for (int j = colSpan; j > 0; j--)
                     {
-                        w += (int)colWidths[C + j];
+                        w += colWidths[C + j];
                     }
                 }
                 if (rowSpan > 0)
                 {
                     for (int j = rowSpan; j > 0; j--)
                     {
-                        h += (int)rowHeights[r + j];
+                        h += rowHeights[r + j];
                     }
                 }
                 return new Size(w, h);

@@ -458,7 +458,7 @@ namespace EsWeb.Utility.ESWebCore
 
             TpRoot = xde.CreateElement("tp");
             TpRoot.AppendChild(teRoot);
-            moWebContentRoot = (XmlElement)teRoot;
+            moWebContentRoot = teRoot;
             moCsRoot = (XmlElement)teRoot.SelectSingleNode("cs");
             moBkRoot = (XmlElement)teRoot.SelectSingleNode("bk");
             moCssRoot = (XmlElement)teRoot.SelectSingleNode("css");

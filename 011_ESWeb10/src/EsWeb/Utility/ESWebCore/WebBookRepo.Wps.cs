@@ -473,7 +473,7 @@ namespace EsWeb.Utility.ESWebCore {
                     CESEnum_ErrType.Normal);
             }
 
-            XmlElement stElement = (XmlElement)doc.DocumentElement;
+            XmlElement stElement = doc.DocumentElement;
             // The template root is wrapped in a new tp element, with the ts XML for the tables
             // appended after it.
             XmlElement tpElement = doc.CreateElement("tp");
@@ -488,7 +488,7 @@ namespace EsWeb.Utility.ESWebCore {
             vTmp = oTableRepo.GenerateXML(m_oESTabs, true, thisBook.wftId, stsFmt, thisBook.RtId, frmFldsRight);
 
             doc.LoadXml(vTmp);
-            XmlElement tsElement = (XmlElement)(doc.DocumentElement);
+            XmlElement tsElement = doc.DocumentElement;
             tpElement.AppendChild(tsElement);
 
             // Expansion edits the XML string sa; tpElement is reparsed from sa after each table,
