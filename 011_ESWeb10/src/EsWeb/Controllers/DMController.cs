@@ -2326,7 +2326,7 @@ namespace EsWeb.Controllers
                         newAcl.RoleId = acl.RoleId;
                         newAcl.RoleName = acl.RoleName;
                         newAcl.DeptIds = acl.DeptIds;
-                        newAcl.DeptScope = newAcl.DeptIds != "" ? 1 : 0;
+                        newAcl.DeptScope = newAcl.DeptIds != "" ? (int)ESEnumAciDeptScope.SpecDept : (int)ESEnumAciDeptScope.AllDept;
                         newAcl.R = acl.R;
                         newAcl.C = acl.C;
                         newAcl.U = acl.U;

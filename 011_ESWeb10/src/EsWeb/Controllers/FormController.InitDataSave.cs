@@ -34,13 +34,13 @@ namespace EsWeb.Controllers
                 {
                     fldb = ESDataTypes.DB_DATETIME;
                 }
-                temptable.AddField(flda, fldb, "", "", 0, fld.IsPk, (CESEnum_SysId)0, false, "", "",
+                temptable.AddField(flda, fldb, "", "", 0, fld.IsPk, CESEnum_SysId.none, false, "", "",
                     0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
                 // The CREATE statement uses the field's InnerType, while the BOTable uses the
                 // mapped ESDataTypes. Both list the columns in the same order.
                 sb.Append(flda).Append(" ").Append(fld.InnerType).Append(",");
             }
-            temptable.AddField("ExcelServerRn", ESDataTypes.DB_INT, "", "", 0, false, (CESEnum_SysId)0, false, "", "",
+            temptable.AddField("ExcelServerRn", ESDataTypes.DB_INT, "", "", 0, false, CESEnum_SysId.none, false, "", "",
                     0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
             sb.Append("ExcelServerRn" + " " + "int");
             createSql = string.Format("create table {0} ({1})", SqlHelper.AddSquareBrackets(tabName, dBMSType), sb.ToString());

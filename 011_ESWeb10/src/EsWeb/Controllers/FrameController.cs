@@ -277,7 +277,7 @@ namespace EsWeb.Controllers
 					{
 						AuthBy = i.AuthBy
 					};
-					if (i.AuthBy == 1)
+					if (i.AuthBy == (int)ESEnumAciAuthBy.user)
 					{
 						item.UserId = i.Id;
 						item.UserName = i.Name;
@@ -290,7 +290,7 @@ namespace EsWeb.Controllers
 						item.DeptNames = i.DeptNames;
 						if (!string.IsNullOrEmpty(i.DeptIds))
 						{
-							item.DeptScope = 1;
+							item.DeptScope = (int)ESEnumAciDeptScope.SpecDept;
 						}
 					}
 					it.BaseObj.Acl.Add(item);

@@ -414,8 +414,8 @@ namespace EsWeb.Controllers
                 var dotIdx = item.FullName.Split('.');
                 var op_name = MbKpiRepository.OpDicStr.ContainsKey(item.StaticType) ? MbKpiRepository.OpDicStr[item.StaticType] : "";
                 var op_nameCh = MbKpiRepository.OpDicStrCh.ContainsKey(item.StaticType) ? MbKpiRepository.OpDicStrCh[item.StaticType] : "";
-                // Static type 19 keeps its bare label with no field name in parentheses.
-                if ((int)item.StaticType != 19)
+                // The record count (opCount) keeps its bare label with no field name in parentheses.
+                if (item.StaticType != CESEnum_StaticType.opCount)
                 {
                     op_nameCh = (op_nameCh) + "(" + item.FullName + ")";
                 }

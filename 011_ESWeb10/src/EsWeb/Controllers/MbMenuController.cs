@@ -153,7 +153,7 @@ namespace EsWeb.Controllers
                 this.EchoError(repo);
             }
 
-            var auths = m.Acl.Select(aci => new { aci.AuthBy, UserId = aci.AuthBy == 0 ? aci.RoleId : aci.UserId, Name = aci.AuthBy == 0 ? aci.RoleName : aci.UserName, aci.DeptScope, aci.DeptIds, aci.DeptNames, aci.AuthId });
+            var auths = m.Acl.Select(aci => new { aci.AuthBy, UserId = aci.AuthBy == (int)ESEnumAciAuthBy.role ? aci.RoleId : aci.UserId, Name = aci.AuthBy == (int)ESEnumAciAuthBy.role ? aci.RoleName : aci.UserName, aci.DeptScope, aci.DeptIds, aci.DeptNames, aci.AuthId });
             return Api(new { menuId = menuId, UseAuth = m.UseAuth, auths = auths });
         }
 

@@ -310,7 +310,7 @@ namespace EsWeb.Controllers
                         RoleName = byUser ? "" : a.Name,
                         UserId = byUser ? a.Id : 0,
                         UserName = byUser ? a.Name : "",
-                        DeptScope = string.IsNullOrEmpty(a.DeptIds) ? 0 : 1,
+                        DeptScope = string.IsNullOrEmpty(a.DeptIds) ? (int)ESEnumAciDeptScope.AllDept : (int)ESEnumAciDeptScope.SpecDept,
                         DeptIds = a.DeptIds ?? "",
                         DeptNames = a.DeptNames ?? "",
                         R = true,

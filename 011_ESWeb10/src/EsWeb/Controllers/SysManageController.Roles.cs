@@ -176,9 +176,9 @@ namespace EsWeb.Controllers
                             if (aci.RoleId == roleId)
                             {
                                 // A grant counts as a match only with the same scope: both "all
-                                // departments" (0), or both scope 1 with department lists that
+                                // departments", or both specific departments with department lists that
                                 // share at least one name.
-                                if ((aci.DeptScope == 0 && deptRole.DeptScope == 0) || (aci.DeptScope == 1 && !IsSame(aci.DeptNames, deptRole.DeptNames)))
+                                if ((aci.DeptScope == (int)ESEnumAciDeptScope.AllDept && deptRole.DeptScope == (int)ESEnumAciDeptScope.AllDept) || (aci.DeptScope == (int)ESEnumAciDeptScope.SpecDept && !IsSame(aci.DeptNames, deptRole.DeptNames)))
                                 {
                                     // Every permission flag must be equal too; a grant that
                                     // differs in any flag leaves the template in the list, so the
@@ -327,7 +327,7 @@ namespace EsWeb.Controllers
                         // grants, the department set is the same in any order.
                         if (b.RoleId == A.RoleId && b.DeptScope == A.DeptScope)
                         {
-                            if (b.DeptScope == 0 || SameDepts(b.DeptIds, A.DeptIds))
+                            if (b.DeptScope == (int)ESEnumAciDeptScope.AllDept || SameDepts(b.DeptIds, A.DeptIds))
                             {
                                 b.C = A.C;
                                 b.R = A.R;

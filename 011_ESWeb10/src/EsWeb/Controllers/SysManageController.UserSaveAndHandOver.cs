@@ -245,25 +245,25 @@ namespace EsWeb.Controllers
                         if (r.RoleName == "Administrators" || r.RoleName == "DB Admin" || r.RoleName == "DataAnalysis")
                         {
                             curRole.DeptIds = "";
-                            curRole.DeptScope = 0;
+                            curRole.DeptScope = ESCliSet.DEPT_SCOPE_ALL;
                             curRole.DeptNames = "";
                         }
                         else
                         {
                             curRole.DeptIds = oUser.DeptId.ToString();
-                            curRole.DeptScope = 2;
+                            curRole.DeptScope = ESCliSet.DEPT_SCOPE_SELF;
                             curRole.DeptNames = oUser.DeptName;
                         }
                     }
                     else
                     {
-                        curRole.DeptScope = 1;
+                        curRole.DeptScope = ESCliSet.DEPT_SCOPE_CUSTOM;
                         curRole.DeptNames = r.DeptNames;
                     }
                 }
                 else
                 {
-                    curRole.DeptScope = 2;
+                    curRole.DeptScope = ESCliSet.DEPT_SCOPE_SELF;
                     curRole.DeptNames = oUser.DeptName;
                 }
 

@@ -797,7 +797,7 @@ namespace EsWeb.Utility.ESWebCore
                 default:
                     // Unknown positive standard types fall back to textbox, which is also the
                     // default.
-                    if (f.StdType > (CESEnum_StdType) 0)
+                    if (f.StdType > CESEnum_StdType.unknown)
                     {
                         tdStyle = editStyle.textbox; //扩展标识全部都设成1,用于最后返回用。
                     }
