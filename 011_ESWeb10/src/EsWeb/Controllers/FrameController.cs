@@ -77,11 +77,11 @@ namespace EsWeb.Controllers
 			}
 			if (!isDesigner)
 			{
-				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
+				string[] designAllUserIds = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
 				{
 					','
 				}, StringSplitOptions.RemoveEmptyEntries);
-				isDesigner = array.Contains(this.UserId.ToString());
+				isDesigner = designAllUserIds.Contains(this.UserId.ToString());
 			}
 			if (!isDesigner && this.st.loginInfo.isAuthAdmin)
 			{
@@ -111,17 +111,17 @@ namespace EsWeb.Controllers
 				foreach (ESTmpClass item in tmpClasses)
 				{
 					MenuItem menuItem = root;
-					string[] array2 = item.Path.Split(new char[]
+					string[] pathKeys = item.Path.Split(new char[]
 					{
 						'.'
 					}, StringSplitOptions.RemoveEmptyEntries);
-					for (int i = 0; i < array2.Length; i++)
+					for (int i = 0; i < pathKeys.Length; i++)
 					{
-						string key = array2[i];
-						MenuItem menuItem2 = menuItem.Children.Where((MenuItem m) => m.Id == "C" + key).FirstOrDefault();
-						if (menuItem2 == null)
+						string key = pathKeys[i];
+						MenuItem childItem = menuItem.Children.Where((MenuItem m) => m.Id == "C" + key).FirstOrDefault();
+						if (childItem == null)
 						{
-							menuItem2 = new MenuItem
+							childItem = new MenuItem
 							{
 								Id = "C" + key, 
 								Type = "F"
@@ -134,9 +134,9 @@ namespace EsWeb.Controllers
 									break;
 								}
 							}
-							menuItem.Children.Insert(j, menuItem2);
+							menuItem.Children.Insert(j, childItem);
 						}
-						menuItem = menuItem2;
+						menuItem = childItem;
 					}
 					menuItem.Name = item.ClassName;
 					menuItem.Data = item.Path;
@@ -148,12 +148,12 @@ namespace EsWeb.Controllers
 						}
 					}
 				}
-				MenuItem menuItem3 = new MenuItem
+				MenuItem noClassItem = new MenuItem
 				{
 					Type = "none", 
 					Id = "none"
 				};
-				MenuItem menuItem4 = new MenuItem
+				MenuItem mapItem = new MenuItem
 				{
 					Type = "map", 
 					Id = "map"
@@ -164,21 +164,21 @@ namespace EsWeb.Controllers
 					{
 						if (bo.ObjType == CESEnum_objType.objMap)
 						{
-							menuItem4.Children.Add(this.MakeMenuItem(bo));
+							mapItem.Children.Add(this.MakeMenuItem(bo));
 						}
 						else
 						{
-							menuItem3.Children.Add(this.MakeMenuItem(bo));
+							noClassItem.Children.Add(this.MakeMenuItem(bo));
 						}
 					}
 				}
-				if (menuItem4.Children.Count > 0)
+				if (mapItem.Children.Count > 0)
 				{
-					root.Children.Insert(0, menuItem4);
+					root.Children.Insert(0, mapItem);
 				}
-				if (menuItem3.Children.Count > 0)
+				if (noClassItem.Children.Count > 0)
 				{
-					root.Children.Insert(0, menuItem3);
+					root.Children.Insert(0, noClassItem);
 				}
 			}
 			ESUsers allDesigners = this._GetAllDesigners();
@@ -335,13 +335,13 @@ namespace EsWeb.Controllers
 					});
 				}
 				it.BaseObj.DesignAcl.Clear();
-				foreach (FrameController.DesignAuthParam i2 in designers)
+				foreach (FrameController.DesignAuthParam designer in designers)
 				{
 					it.BaseObj.DesignAcl.Add(new cBODesignAci
 					{
-						DesignerId = i2.Id, 
-						DesignerName = i2.Name, 
-						Dgn = i2.Dgn
+						DesignerId = designer.Id, 
+						DesignerName = designer.Name, 
+						Dgn = designer.Dgn
 					});
 				}
 				it.BaseObj.LogoPath = (string.IsNullOrEmpty(logoPath) ? "" : Util.DeDynamicImgPath(logoPath));
@@ -366,7 +366,7 @@ namespace EsWeb.Controllers
 
 		public ApiResult GetFilterFlds(string id, bool isQry = false)
 		{
-			Dictionary<int, string> dictionary = new Dictionary<int, string>();
+			Dictionary<int, string> dateFlds = new Dictionary<int, string>();
 			if (isQry)
 			{
 				ESQryRepo esqryRepo = new ESQryRepo();
@@ -376,16 +376,16 @@ namespace EsWeb.Controllers
 				{
 					if (i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate || i.BaseType == CESEnum_BaseType.esBaseTypeDate)
 					{
-						dictionary.Add(i.FldId, string.Format("{0}.{1}", one.Ds.DtName, i.FldName));
+						dateFlds.Add(i.FldId, string.Format("{0}.{1}", one.Ds.DtName, i.FldName));
 					}
 				}
-				foreach (cESQrySubTab i2 in one.SubTabs)
+				foreach (cESQrySubTab subTab in one.SubTabs)
 				{
-					foreach (cESQryFld i3 in i2.Flds)
+					foreach (cESQryFld subFld in subTab.Flds)
 					{
-						if (i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate || i3.BaseType == CESEnum_BaseType.esBaseTypeDate)
+						if (subFld.BaseType == CESEnum_BaseType.esBaseTypeDate || subFld.BaseType == CESEnum_BaseType.esBaseTypeDate || subFld.BaseType == CESEnum_BaseType.esBaseTypeDate)
 						{
-							dictionary.Add(i3.FldId, string.Format("{0}.{1}", one.Ds.DtName, i3.FldName));
+							dateFlds.Add(subFld.FldId, string.Format("{0}.{1}", one.Ds.DtName, subFld.FldName));
 						}
 					}
 				}
@@ -398,15 +398,15 @@ namespace EsWeb.Controllers
 				{
 					RtId = id
 				}, true, false, false, false);
-				foreach (ESRtTable i4 in all)
+				foreach (ESRtTable table in all)
 				{
-					foreach (ESRtField i5 in i4.Fields)
+					foreach (ESRtField fld in table.Fields)
 					{
-						if (!i5.IsVirtual)
+						if (!fld.IsVirtual)
 						{
-							if (i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate || i5.BaseType == CESEnum_BaseType.esBaseTypeDate)
+							if (fld.BaseType == CESEnum_BaseType.esBaseTypeDate || fld.BaseType == CESEnum_BaseType.esBaseTypeDate || fld.BaseType == CESEnum_BaseType.esBaseTypeDate)
 							{
-								dictionary.Add(i5.Id, string.Format("{0}.{1}", i4.Name, i5.Name));
+								dateFlds.Add(fld.Id, string.Format("{0}.{1}", table.Name, fld.Name));
 							}
 						}
 					}
@@ -414,12 +414,12 @@ namespace EsWeb.Controllers
 			}
 			return Api(new
 			{
-				flds = dictionary.Select((KeyValuePair<int, string> t) => new
+				flds = dateFlds.Select((KeyValuePair<int, string> t) => new
 				{
 					id = t.Key, 
 					name = t.Value
 				}), 
-				prefs = (from t in dictionary.Values
+				prefs = (from t in dateFlds.Values
 				select t.Substring(0, t.IndexOf("."))).Distinct<string>()
 			});
 		}
@@ -440,11 +440,11 @@ namespace EsWeb.Controllers
 			}
 			if (!isDesigner)
 			{
-				string[] array = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
+				string[] designAllUserIds = this.GetDgnGlobalSafe().DesignAllUserIds.Split(new char[]
 				{
 					','
 				}, StringSplitOptions.RemoveEmptyEntries);
-				isDesigner = array.Contains(this.UserId.ToString());
+				isDesigner = designAllUserIds.Contains(this.UserId.ToString());
 			}
 			ApiResult result;
 			if (!isDesigner || it.BuiltIn)
