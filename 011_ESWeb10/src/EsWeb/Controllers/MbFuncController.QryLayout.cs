@@ -401,7 +401,7 @@ namespace EsWeb.Controllers {
 					if (!IsInChartFolder(imgServerPath)) { EchoError(-1, Util.GetString(mRm, "R84594", "请选择水印图片")); }
 					// Stores the image's pixel size with the watermark settings.
 					using (var stream = ExportUtil.GetMemoryStream(imgServerPath)) {
-						Bitmap tmpBitmap = new Bitmap((Stream)stream);
+						Bitmap tmpBitmap = new Bitmap(stream);
 						tmpProp.waterMarking.WaterMarking.ImgHeight = tmpBitmap.Height;
 						tmpProp.waterMarking.WaterMarking.ImgWidth = tmpBitmap.Width;
 					}

@@ -131,20 +131,20 @@ namespace EsWeb.Models
                 {
                     if ((int)oJson["errcode"] == 0)
                     {
-                        m_sAccessToken = ((object)oJson["access_token"]).ToString();
+                        m_sAccessToken = oJson["access_token"].ToString();
                         int expire = (int)oJson["expires_in"];
                         m_dAccessTokenExpire = DateTime.Now.AddSeconds(expire);
                     }
                     else
                     {
-                        StateManager.log.log("WxHelper.GetAccessToken出错，Errcode:" + ((object)oJson["errcode"]).ToString()
-                            + ", ErrMsg:" + ((object)oJson["errmsg"]).ToString());
+                        StateManager.log.log("WxHelper.GetAccessToken出错，Errcode:" + oJson["errcode"].ToString()
+                            + ", ErrMsg:" + oJson["errmsg"].ToString());
                         return false;
                     }
                 }
                 else
                 {
-                    m_sAccessToken = ((object)oJson["access_token"]).ToString();
+                    m_sAccessToken = oJson["access_token"].ToString();
                     int expire = (int)oJson["expires_in"];
                     m_dAccessTokenExpire = DateTime.Now.AddSeconds(expire);
                 }
@@ -182,14 +182,14 @@ namespace EsWeb.Models
                 // catch returns false.
                 if ((int)oJson["errcode"] == 0)
                 {
-                    m_sAdminAccessToken = ((object)oJson["access_token"]).ToString();
+                    m_sAdminAccessToken = oJson["access_token"].ToString();
                     int expire = (int)oJson["expires_in"];
                     m_dAdminAccessTokenExpire = DateTime.Now.AddSeconds(expire);
                 }
                 else
                 {
-                    StateManager.log.log("WxHelper.GetAdminAccessToken出错，Errcode:" + ((object)oJson["errcode"]).ToString()
-                        + ", ErrMsg:" + ((object)oJson["errmsg"]).ToString());
+                    StateManager.log.log("WxHelper.GetAdminAccessToken出错，Errcode:" + oJson["errcode"].ToString()
+                        + ", ErrMsg:" + oJson["errmsg"].ToString());
                     return false;
                 }
 
@@ -227,7 +227,7 @@ namespace EsWeb.Models
                 // If the reply has no openid, as in an error reply, the ToString call throws and
                 // the catch returns "" with error 172.
                 JObject oJson = JObject.Parse(result);
-                string openId = ((object)oJson["openid"]).ToString();
+                string openId = oJson["openid"].ToString();
 
                 return openId;
 
@@ -264,7 +264,7 @@ namespace EsWeb.Models
                 }
 
                 JObject oJson = JObject.Parse(result);
-                string openId = ((object)oJson["openid"]).ToString();
+                string openId = oJson["openid"].ToString();
 
                 return openId;
 
@@ -298,9 +298,9 @@ namespace EsWeb.Models
             JObject oJson = JObject.Parse(result);
 
             // errcode is compared as text, so "0" is the only value treated as success.
-            if (((object)oJson["errcode"]).ToString() != "0")
+            if (oJson["errcode"].ToString() != "0")
             {
-                StateManager.log.log("WxHelper.GetUserId出错，Errcode：" + ((object)oJson["errcode"]).ToString());
+                StateManager.log.log("WxHelper.GetUserId出错，Errcode：" + oJson["errcode"].ToString());
                 return "";
             }
 
@@ -370,15 +370,15 @@ namespace EsWeb.Models
 
             // A reply with no errcode field is treated as failure: code -1 and the whole raw reply
             // as the message.
-            if ((object)oJson["errcode"] == null)
+            if (oJson["errcode"] == null)
             {
                 errcode = -1;
                 errmsg = result;
                 return;
             }
 
-            string sErrcode = ((object)oJson["errcode"]).ToString();
-            string sErrmsg = ((object)oJson["errmsg"]).ToString();
+            string sErrcode = oJson["errcode"].ToString();
+            string sErrmsg = oJson["errmsg"].ToString();
 
             if (sErrcode != "0")
             {
@@ -539,7 +539,7 @@ namespace EsWeb.Models
             JObject oJson = JObject.Parse(result);
 
             int errcode = (int)oJson["errcode"];
-            string errmsg = ((object)oJson["errmsg"]).ToString();
+            string errmsg = oJson["errmsg"].ToString();
 
             if (errcode != 0)
             {
@@ -547,7 +547,7 @@ namespace EsWeb.Models
                 return false;
             }
 
-            this.m_sJsapiTicket = ((object)oJson["ticket"]).ToString();
+            this.m_sJsapiTicket = oJson["ticket"].ToString();
 
             int expire = (int)oJson["expires_in"];
             this.m_dJsapiTicketExpire = DateTime.Now.AddSeconds(expire);
@@ -692,7 +692,7 @@ namespace EsWeb.Models
                 return "";
             }
 
-            sDepts = ((object)oJson["department"]).ToString();
+            sDepts = oJson["department"].ToString();
             StateManager.log.log("结束GetWxDepts() 返回值：" + sDepts);
 
             return sDepts;
@@ -735,7 +735,7 @@ namespace EsWeb.Models
                 return "";
             }
 
-            sUsers = ((object)oJson["userlist"]).ToString();
+            sUsers = oJson["userlist"].ToString();
             StateManager.log.log("结束GetWxUsers() 返回值：" + sUsers);
 
             return sUsers;
@@ -771,9 +771,9 @@ namespace EsWeb.Models
             {
                 JObject oJson = JObject.Parse(result);
 
-                StateManager.log.log("结束CreateDepartment() 返回值：" + int.Parse(((object)oJson["id"]).ToString()));
+                StateManager.log.log("结束CreateDepartment() 返回值：" + int.Parse(oJson["id"].ToString()));
                 // On success the new department's id is read from the "id" field of the reply.
-                return int.Parse(((object)oJson["id"]).ToString());
+                return int.Parse(oJson["id"].ToString());
             }
             else
             {
