@@ -506,9 +506,8 @@ namespace EsWeb.Controllers
 			{
 				this.EchoError(esbannerRepo);
 			}
-			bool builtIn = it.BuiltIn;
 			ApiResult result;
-			if (builtIn)
+			if (it.BuiltIn)
 			{
 				result = Api();
 			}
@@ -581,9 +580,8 @@ namespace EsWeb.Controllers
 		public ApiResult GetDashBoards()
 		{
 			ESHome esHome = CacheHelper.GetESHome(this.st, false);
-			bool useBI = esHome.UseBI;
 			ApiResult result;
-			if (useBI)
+			if (esHome.UseBI)
 			{
 				string url = JsonConvert.DeserializeAnonymousType(esHome.BIUrl, new[]
 				{
@@ -599,13 +597,12 @@ namespace EsWeb.Controllers
 					url = url + "/home/board?objId=" + t.Key + "&QZToken=" + this.st.loginInfo.authToken
 				});
 				var list = source.ToList();
-				var value = new
+				list.Add(new
 				{
 					id = 0,
 					name = Util.GetString(this.mRm, "R80010", "全部"),
 					url = url + "/home/embed?QZToken=" + this.st.loginInfo.authToken
-				};
-				list.Add(value);
+				});
 				result = Api(list);
 			}
 			else
@@ -623,11 +620,10 @@ namespace EsWeb.Controllers
 
 		public ApiResult SaveHome(HomeLayout layout)
 		{
-			ApiResult result = this.SaveWebSetting(delegate(WebSetting w)
+			return this.SaveWebSetting(delegate(WebSetting w)
 			{
 				w.Home = layout;
 			});
-			return result;
 		}
 
 		public ApiResult GetLayout()
@@ -645,7 +641,7 @@ namespace EsWeb.Controllers
 
 		public ApiResult SaveLayout(WebSettingLayout layout)
 		{
-			ApiResult result = this.SaveWebSetting(delegate(WebSetting setting)
+			return this.SaveWebSetting(delegate(WebSetting setting)
 			{
 				setting.Layout.Title = layout.Title;
 				if (layout.Icon == null)
@@ -671,7 +667,6 @@ namespace EsWeb.Controllers
 				setting.Layout.LastUpdTime = DateTime.Now;
 				Util.GetFavIco(setting.Layout, filename2);
 			});
-			return result;
 		}
 
 		/// <summary>The picture file as a data URL.</summary>
