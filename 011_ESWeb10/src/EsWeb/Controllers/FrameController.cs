@@ -103,10 +103,10 @@ namespace EsWeb.Controllers
 				});
 			}
 			MenuItem root = new MenuItem();
-			cBOs cBOs = null;
+			cBOs subjectObjs = null;
 			if (!it.BuiltIn)
 			{
-				cBOs = this.GetAllSubjectObj();
+				subjectObjs = this.GetAllSubjectObj();
 				List<ESTmpClass> tmpClasses = this.GetTmpClasses();
 				foreach (ESTmpClass item in tmpClasses)
 				{
@@ -140,7 +140,7 @@ namespace EsWeb.Controllers
 					}
 					menuItem.Name = item.ClassName;
 					menuItem.Data = item.Path;
-					foreach (cBO bo in cBOs)
+					foreach (cBO bo in subjectObjs)
 					{
 						if (bo.ClassId == item.ClassId)
 						{
@@ -158,7 +158,7 @@ namespace EsWeb.Controllers
 					Type = "map", 
 					Id = "map"
 				};
-				foreach (cBO bo in cBOs)
+				foreach (cBO bo in subjectObjs)
 				{
 					if (bo.ClassId == 0)
 					{
@@ -186,7 +186,7 @@ namespace EsWeb.Controllers
 			{
 				id = t.ObjId, 
 				name = t.ObjName, 
-				type = (cBOs == null || cBOs.Find((cBO m) => m.ObjId == t.ObjId) == null) ? (CESEnum_objType?)null : cBOs.Find((cBO m) => m.ObjId == t.ObjId).ObjType, 
+				type = (subjectObjs == null || subjectObjs.Find((cBO m) => m.ObjId == t.ObjId) == null) ? (CESEnum_objType?)null : subjectObjs.Find((cBO m) => m.ObjId == t.ObjId).ObjType, 
 				start = t.IsStart, 
 				fltId = t.FilterFldId, 
 				fltName = t.FilterFldName
@@ -546,9 +546,9 @@ namespace EsWeb.Controllers
 			ESHomeRepo eshomeRepo = new ESHomeRepo();
 			eshomeRepo.Connect(this.st, "", "");
 			ESHome one = eshomeRepo.GetOne(true, false);
-			WebSetting arg = string.IsNullOrEmpty(one.WebSetting) ? new WebSetting() : JsonConvert.DeserializeObject<WebSetting>(one.WebSetting);
-			upd(arg);
-			one.WebSetting = JsonConvert.SerializeObject(arg);
+			WebSetting webSetting = string.IsNullOrEmpty(one.WebSetting) ? new WebSetting() : JsonConvert.DeserializeObject<WebSetting>(one.WebSetting);
+			upd(webSetting);
+			one.WebSetting = JsonConvert.SerializeObject(webSetting);
 			if (!eshomeRepo.Save(one, false, false, false))
 			{
 				this.EchoError(eshomeRepo);
@@ -663,9 +663,9 @@ namespace EsWeb.Controllers
 				setting.Layout.MenuPosition = layout.MenuPosition;
 				setting.Layout.Styles = layout.Styles;
 				setting.Layout.TodoPosition = layout.TodoPosition;
-				string filename2 = Util.MapPath("~/chart/static/favicon_" + this.st.db.ToLower() + ".ico");
+				string favIconFile = Util.MapPath("~/chart/static/favicon_" + this.st.db.ToLower() + ".ico");
 				setting.Layout.LastUpdTime = DateTime.Now;
-				Util.GetFavIco(setting.Layout, filename2);
+				Util.GetFavIco(setting.Layout, favIconFile);
 			});
 		}
 
