@@ -104,8 +104,7 @@ public class RtFld {
         this.FldAlias = string.IsNullOrEmpty(f.Alias) ? f.Name : f.Alias;
 
         this.BaseType = f.BaseType;
-        // Converted by numeric value between the two enum types.
-        this.SpecialBaseType = (CESEnum_SpecialBaseType)f.SpecialBaseType;
+        this.SpecialBaseType = f.SpecialBaseType;
         this.TimeFmt = f.TimeFmt;
         this.StdType = (int)f.StdType;
         this.StdId = f.StdId;

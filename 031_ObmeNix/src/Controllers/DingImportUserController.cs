@@ -308,7 +308,7 @@ namespace ObmeNix.Controllers
                 // department gets its own messaging department under the chosen parent, found or
                 // made by MergeDept. When false, its direct staff go straight into the chosen
                 // messaging department.
-                if ((bool)oUser.CreateRoot)
+                if (oUser.CreateRoot)
                 {
                     currentDingDeptId = MergeDept(oSelectESDept, parentDingDeptId, oAllDingDepts);
                 }

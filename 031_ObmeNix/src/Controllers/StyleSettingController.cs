@@ -33,7 +33,7 @@ namespace ObmeNix.Controllers
 
             if (!repository.CopyTheme(id, theme))
             {
-                return Json(new { error = (int)repository.ErrNumber, msg = repository.ErrDescription });
+                return Json(new { error = repository.ErrNumber, msg = repository.ErrDescription });
             }
 
             return Json(new { error = 0 });
@@ -50,7 +50,7 @@ namespace ObmeNix.Controllers
 
             if (!repository.Save(theme))
             {
-                return Json(new { error = (int)repository.ErrNumber, msg = repository.ErrDescription });
+                return Json(new { error = repository.ErrNumber, msg = repository.ErrDescription });
             }
 
             if (select)
@@ -70,7 +70,7 @@ namespace ObmeNix.Controllers
             bool selected = theme.Selected;
             if (!repository.Delete(id))
             {
-                return Json(new { error = (int)repository.ErrNumber, msg = repository.ErrDescription });
+                return Json(new { error = repository.ErrNumber, msg = repository.ErrDescription });
             }
 
             if (selected)

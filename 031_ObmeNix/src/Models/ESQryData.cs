@@ -507,7 +507,7 @@ namespace ObmeNix.Models
                  List<object> arrRcds = new List<object>();
                  for (int i = 0; i < ft.RecordNum; i++)
                  {
-                     arrRcds.Add((object)ft.Record2JsonObj(i,""));
+                     arrRcds.Add(ft.Record2JsonObj(i,""));
                  }
 
                  o.Add("records", arrRcds);

@@ -130,7 +130,7 @@ namespace ObmeNix.Models
         /// </summary>
         public static void GetWxApiCaller(string WxAppId)
         {
-            EsWxMp oMp = (EsWxMp)m_hWxMps[WxAppId];
+            EsWxMp oMp = m_hWxMps[WxAppId];
             // A caller built once is reused, so replacing the account with AddWxMp does not change
             // an existing caller's secret or token.
             lock (m_oCacheLock)

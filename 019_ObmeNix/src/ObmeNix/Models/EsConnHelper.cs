@@ -65,7 +65,7 @@ namespace ObmeNix.Models
                 Boolean bSts = userCon.GetInitConn(connApplyInfo, ref connRet, ref connState);
                 if (!bSts)
                 {
-                    m_err.SetError((int)userCon.ErrNumber, userCon.ErrDescription,"");
+                    m_err.SetError(userCon.ErrNumber, userCon.ErrDescription,"");
                     return false;
                 }
 
