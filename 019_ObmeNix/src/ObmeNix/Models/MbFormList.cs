@@ -306,7 +306,7 @@ namespace ObmeNix.Models
         public string FldFormat(string fldName, string value)
         {
             Hashtable hashtable = new Hashtable();
-            string text = value;
+            string formatted = value;
             string msg = "";
             XmlDocument xmlDocument = new XmlDocument();
             // Clearing the resolver stops the format XML from fetching external entities or DTDs
@@ -314,7 +314,7 @@ namespace ObmeNix.Models
             xmlDocument.XmlResolver = null;
             // Formatting runs only when this field has a stored XML definition and the value is
             // not empty; otherwise the raw text passes through.
-            if (this.m_hFldFormat.ContainsKey(fldName) && !string.IsNullOrEmpty(text))
+            if (this.m_hFldFormat.ContainsKey(fldName) && !string.IsNullOrEmpty(formatted))
             {
                 hashtable.Clear();
                 msg = "";
@@ -325,7 +325,7 @@ namespace ObmeNix.Models
                 if (xmlNode != null && ((XmlElement)xmlNode).GetAttribute("type") == "format" && !string.IsNullOrEmpty(((XmlElement)xmlNode).GetAttribute("formatStr")))
                 {
                     CellCustomStyle cellCustomStyle = new CellCustomStyle();
-                    text = cellCustomStyle.TransForm(text, ((XmlElement)xmlNode).GetAttribute("formatStr"), hashtable, ref msg);
+                    formatted = cellCustomStyle.TransForm(formatted, ((XmlElement)xmlNode).GetAttribute("formatStr"), hashtable, ref msg);
                     if (!string.IsNullOrEmpty(msg))
                     {
                         // Any message from the transform is raised as an exception, so a bad
@@ -334,20 +334,20 @@ namespace ObmeNix.Models
                     }
                 }
             }
-            if (!string.IsNullOrWhiteSpace(text))
+            if (!string.IsNullOrWhiteSpace(formatted))
             {
-                foreach (BOFld hOFld in this.m_oDt.Flds.Values)
+                foreach (BOFld fld in this.m_oDt.Flds.Values)
                 {
                     // For link fields, the leading anchor prefix of the preview page is stripped
                     // from the text; only the first matching field is handled.
-                    if (hOFld.FldName == fldName && hOFld.DataType == ESDataTypes.ESLink && text.Contains("./RC8PreView32.aspx?key="))
+                    if (fld.FldName == fldName && fld.DataType == ESDataTypes.ESLink && formatted.Contains("./RC8PreView32.aspx?key="))
                     {
-                        text = text.Replace("<a href='./RC8PreView32.aspx?key=", "");
+                        formatted = formatted.Replace("<a href='./RC8PreView32.aspx?key=", "");
                         break;
                     }
                 }
             }
-            return text;
+            return formatted;
         }
         /// <summary>
         /// 欄位 換載資料
@@ -376,13 +376,13 @@ namespace ObmeNix.Models
             {
                 return "";
             }
-            string text = "";
+            string tmpFolder = "";
             // Attachments are copied into the site's Images/tmp folder so they can be served by
             // URL.
-            text = HttpContext.Current.Server.MapPath("\\Images\\tmp\\");
-            ESCasePic eSCasePic = new ESCasePic();
-            eSCasePic.Connect(this.m_st, "", "");
-            Dictionary<string, string> picsToLocal = eSCasePic.GetPicsToLocal(picNo, text);
+            tmpFolder = HttpContext.Current.Server.MapPath("\\Images\\tmp\\");
+            ESCasePic casePic = new ESCasePic();
+            casePic.Connect(this.m_st, "", "");
+            Dictionary<string, string> picsToLocal = casePic.GetPicsToLocal(picNo, tmpFolder);
             if (picsToLocal.ContainsKey(picNo))
             {
                 // The extension also goes into the query string; for "a1b2.jpg" the result is
@@ -407,24 +407,24 @@ namespace ObmeNix.Models
             {
                 return "";
             }
-            string text = contentInnerSpec;
+            string content = contentInnerSpec;
             // Both shorthand forms are reduced to bare names in spec, while splitting and
             // replacements below run on the original text.
             string spec = contentInnerSpec.Replace("content.Rc_id", "Rc_id").Replace("content.ASSIGN", "ASSIGN");
-            string[] array = contentInnerSpec.Split(new string[]
+            string[] parts = contentInnerSpec.Split(new string[]
             {
                 "@fieldBegin@",
                 "@fieldEnd@"
             }, StringSplitOptions.None);
             // Splitting on the begin and end markers gives placeholder names at odd positions;
             // "x@fieldBegin@A@fieldEnd@y" style text yields names at index 1, 3 and so on.
-            for (int i = 1; i <= array.Length - 2; i += 2)
+            for (int i = 1; i <= parts.Length - 2; i += 2)
             {
-                string text2 = array[i];
+                string placeholder = parts[i];
                 string fldName;
-                if (text2.StartsWith("content."))
+                if (placeholder.StartsWith("content."))
                 {
-                    fldName = text2.Split(new char[]
+                    fldName = placeholder.Split(new char[]
                     {
                         '.'
                     })[1];
@@ -433,24 +433,24 @@ namespace ObmeNix.Models
                 {
                     // Names without the "content." prefix map to an "rt_" column using the part
                     // after the first dot; a name with no dot throws here.
-                    fldName = "rt_" + text2.Split(new char[]
+                    fldName = "rt_" + placeholder.Split(new char[]
                     {
                         '.'
                     })[1];
                 }
-                string text3 = this.m_oDt.GetFldText(fldName, r);
+                string fldText = this.m_oDt.GetFldText(fldName, r);
                 string fldSource = this.m_oDt.GetFldSource(fldName, r);
                 if (!string.IsNullOrEmpty(fldSource))
                 {
-                    text3 = fldSource;
+                    fldText = fldSource;
                     // A source value overrides the display text, keeping what follows the first
                     // semicolon; "12;Amy" becomes "Amy", and a source with no semicolon is kept
                     // whole.
-                    text3 = text3.Substring(text3.IndexOf(";") + 1);
+                    fldText = fldText.Substring(fldText.IndexOf(";") + 1);
                 }
-                text = text.Replace("@fieldBegin@" + text2 + "@fieldEnd@", text3);
+                content = content.Replace("@fieldBegin@" + placeholder + "@fieldEnd@", fldText);
             }
-            return text;
+            return content;
         }
         
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -460,8 +460,8 @@ namespace ObmeNix.Models
             {
                 // fldId is expected as one leading character then a number, for example "F15"
                 // giving field 15; any failure falls back to returning v.
-                ESRtField eSRtField = rtTbls.FindFld(int.Parse(fldId.Substring(1)));
-                if (eSRtField.BaseType != CESEnum_BaseType.ftLink)
+                ESRtField rtField = rtTbls.FindFld(int.Parse(fldId.Substring(1)));
+                if (rtField.BaseType != CESEnum_BaseType.ftLink)
                 {
                     return v;
                 }
