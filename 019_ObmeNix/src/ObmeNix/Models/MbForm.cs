@@ -1379,13 +1379,13 @@ namespace ObmeNix.Models {
 		/// <returns></returns>
 		public bool NeedDeviceAccess() {
 			bool bDA = false;
-			// Stops at the first picture, document, ID card, ciknife or std type 9 field.
+			// Stops at the first picture, document, ID card, ciknife or info collection field.
 			foreach (IESFormTable t in m_oMbFormData.FormTables.Values) {
 				foreach (RtFld f in t.Flds()) {
 					if (f.BaseType == CESEnum_BaseType.Pic || f.BaseType == CESEnum_BaseType.Doc 
 						|| f.SpecialBaseType == CESEnum_SpecialBaseType.IdCard 
 						|| f.SpecialBaseType == CESEnum_SpecialBaseType.ciknife 
-						|| f.StdType == 9) 
+						|| f.StdType == (int)CESEnum_StdFldType.stdInfoCollection) 
 					{
 						bDA = true;
 						break;
@@ -1461,8 +1461,8 @@ namespace ObmeNix.Models {
 				newFld.BaseType = (CESEnum_BaseType)f.baseType;
 				newFld.SpecialBaseType = (CESEnum_SpecialBaseType)f.specialBaseType;
 				newFld.TimeFmt = (CESEnum_TimeFmt)f.timeFmt;
-				// A string length is kept only for base type 2. Every other type gets 0.
-				newFld.StrLen = f.baseType == 2 ? f.l : 0;
+				// A string length is kept only for a string field. Every other type gets 0.
+				newFld.StrLen = f.baseType == (int)CESEnum_BaseType.esBaseTypeString ? f.l : 0;
 				fld = newFld;
 				fld.Location.SheetId = theirT.sh;
 				fld.Location.R1 = f.r;
@@ -1475,9 +1475,9 @@ namespace ObmeNix.Models {
 				fld.UiProp.Init ( (int)fld.SpecialBaseType,f.s,"" ); // RtFld.UiProp的构造函数中实例化的信息，再根据stYN，src初始化
 				fld.UiProp.Dvt=f.dvt;
 
-				// A field with input style 6 is marked as an ID-card barcode field. All others get
+				// A field whose edit style decodes a 2D barcode is marked as an ID-card barcode field. All others get
 				// none.
-				fld.UseTypeOf2dBarcode = f.s==6? CesEnum_UseTypeOf2dBarcode.Idcard : CesEnum_UseTypeOf2dBarcode.None;
+				fld.UseTypeOf2dBarcode = f.s==(int)CESEnum_ESWebCoreEditStyle.k2dBarcodeUseTypeDecode? CesEnum_UseTypeOf2dBarcode.Idcard : CesEnum_UseTypeOf2dBarcode.None;
 				
 				rtnT.AddField ( fld );
 			}
@@ -1699,9 +1699,9 @@ namespace ObmeNix.Models {
 					rnTo = rowIndex;
 				}
 
-				// Layout style 4 places records by row and column headers, not by a fixed step, so
+				// The cross layout places records by row and column headers, not by a fixed step, so
 				// it takes the separate path below.
-				if ( theT.LayoutStyle != 4 ) {
+				if ( theT.LayoutStyle != (int)CESEnum_RtTableLayout.Cross ) {
 					foreach ( RtFld f in theT.Flds (  ) ) {
 						r = f.Location.R1;
 						c = f.Location.C1;

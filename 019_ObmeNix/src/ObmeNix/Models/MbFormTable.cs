@@ -612,9 +612,9 @@ namespace ObmeNix.Models
                 o.Add("source", src);
 
             var readOnly = GetFldUiProp(rtfId, i).Readonly;
-            // readonly is sent only when the input source type is 1; other read-only fields carry
+            // readonly is sent only when the input source is a dropdown; other read-only fields carry
             // no flag.
-            if (readOnly && inputDsType == 1)
+            if (readOnly && inputDsType == (int)CESEnum_InputDsType.dropdown)
             {
                 o.Add("readonly", 1);
             }
