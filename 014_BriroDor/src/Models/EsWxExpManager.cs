@@ -49,8 +49,7 @@ namespace BriroDor.Models
         /// </summary>
         private IEnumerable<FldInfo> GetFormItemDefine(string tableName)
         {
-            var F = GetAll("  AND  [EsTable] = @EsTable ", new { EsTable = tableName }, "");
-            return F;
+            return GetAll("  AND  [EsTable] = @EsTable ", new { EsTable = tableName }, "");
         }
         public string GetOptions()
         {

@@ -34,8 +34,7 @@ namespace BriroDor.Models
         // 根据公众号ID获取查询
         public IEnumerable<EsWxQry> GetAll(int mpId)
         {
-            IEnumerable<EsWxQry> list = GetAll("MpId=@mpId", new { mpId = mpId }, "");
-            return list;
+            return GetAll("MpId=@mpId", new { mpId = mpId }, "");
         }
 
         public override EsWxQry GetOne(int id)

@@ -39,8 +39,7 @@ namespace BriroDor.Models
 
         public IEnumerable<EsWxReplyRule> GetAll(int mpId)
         {
-            IEnumerable<EsWxReplyRule> list = GetAll("MpId=@mpId", new { mpId = mpId }, "");
-            return list;
+            return GetAll("MpId=@mpId", new { mpId = mpId }, "");
         }
 
         public override EsWxReplyRule GetOne(int id)

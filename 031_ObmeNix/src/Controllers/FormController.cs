@@ -27,8 +27,7 @@ namespace ObmeNix.Controllers
         public string SearchFilter()
         {
             Session["dt4eshome"] = Request.Form["dt"];
-            var retVal = JsonConvert.SerializeObject(new { ret = 0, retDesc = "" });
-            return retVal;
+            return JsonConvert.SerializeObject(new { ret = 0, retDesc = "" });
         }
         public ActionResult FormList(string rtId, string rtName = "", int pageNo = 1, string filter = "")
         {

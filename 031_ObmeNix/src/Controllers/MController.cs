@@ -781,8 +781,7 @@ namespace ObmeNix.Controllers
 
             var user = reporsitory.GetOne(conn.loginInfo.userLogin, CESEnum_UserFilterType.USER_LOGIN);
             user.OpenId = "";
-            bool ret = reporsitory.Save(ref user);
-            return ret;
+            return reporsitory.Save(ref user);
         }
 
         private string _GetDeptStringfromList(List<Object> list)

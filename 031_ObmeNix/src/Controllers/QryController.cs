@@ -32,8 +32,7 @@ namespace ObmeNix.Controllers
         public string SearchFilter()
         {
             Session["SearchFilter"] = Request.Form["filter"];
-            string s = Newtonsoft.Json.JsonConvert.SerializeObject(new { errCode = 0, errMsg = "" });
-            return s;
+            return Newtonsoft.Json.JsonConvert.SerializeObject(new { errCode = 0, errMsg = "" });
         }
 
         public ActionResult Index(int id,string filter="")

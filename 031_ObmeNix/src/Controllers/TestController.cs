@@ -47,8 +47,7 @@ namespace ObmeNix.Controllers
             {
                 o = new { errCode = -1, errMsg = ex.Message };
             }
-            string jsonResult = JsonConvert.SerializeObject(o);
-            return jsonResult;
+            return JsonConvert.SerializeObject(o);
         }
 
 

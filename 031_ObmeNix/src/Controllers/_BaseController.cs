@@ -373,8 +373,7 @@ namespace ObmeNix.Controllers
                 ESWeb10.ESWeb10.connInfo conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State];
                 HttpContext context = HttpContext.ApplicationInstance.Context;
                 CESTypeConnState state = this.CurrentConnState();
-                MbForm form = new MbForm(rtId, conn, context);
-                return form;
+                return new MbForm(rtId, conn, context);
             }
             catch (Exception ex)
             {
@@ -388,8 +387,7 @@ namespace ObmeNix.Controllers
             {
                 ESWeb10.ESWeb10.connInfo conn = (ESWeb10.ESWeb10.connInfo)HttpContext.Session[ESWeb10.ESWeb10.EsWebCore.m_csInfo_es3State];
                 CESTypeConnState state = this.CurrentConnState();
-                IESFormList formList = new MbFormList(rtId, conn);
-                return formList;
+                return new MbFormList(rtId, conn);
             }
             catch (Exception ex)
             {

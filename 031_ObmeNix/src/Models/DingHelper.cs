@@ -213,8 +213,7 @@ namespace ObmeNix.Models
                 JObject jo = JObject.Parse(result);
                 // A response without userid, such as an invalid or expired code, throws here; the
                 // catch logs the raw reply and returns an empty string.
-                string userid = jo["userid"].ToString();
-                return userid;
+                return jo["userid"].ToString();
             }
             catch (System.Exception ex)
             {
@@ -786,8 +785,7 @@ namespace ObmeNix.Models
             byte[] buffer = sha1.ComputeHash(bytes);
             // BitConverter gives "AB-CD-..." pairs; removing dashes and lowercasing gives the
             // 40-character lowercase hex form used as the signature.
-            string str = BitConverter.ToString(buffer).Replace("-", "").ToLower();
-            return str;
+            return BitConverter.ToString(buffer).Replace("-", "").ToLower();
         }
 
         private bool _GetJsapiTicket()

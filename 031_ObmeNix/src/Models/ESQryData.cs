@@ -513,8 +513,7 @@ namespace ObmeNix.Models
                  o.Add("records", arrRcds);
                  r.Add("grid_"+ft.RttId.ToString(), o);
             }
-            string jsonStr = JsonConvert.SerializeObject(r);
-            return jsonStr;
+            return JsonConvert.SerializeObject(r);
         }
 
 		

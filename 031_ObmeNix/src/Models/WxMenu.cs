@@ -171,8 +171,7 @@ namespace ObmeNix.Models
         /// </summary>
         public WxMenuItem Item(int index)
         {
-            WxMenuItem item = m_oList[index];
-            return item;
+            return m_oList[index];
         }
     }
 }

@@ -813,8 +813,7 @@ namespace ObmeNix.Models {
 			int rttId = 0;
 			try {
 				m_oMbFormData.GetTableAndFldNameByRtfId ( rtfId,out tableName,out fldName,out rttId );
-				string v = m_oMbFormData.FormTables[tableName].FldValue ( fldName,i );
-				return v;
+				return m_oMbFormData.FormTables[tableName].FldValue ( fldName,i );
 			} catch ( Exception ex ) {
 				throw ex;
 			}

@@ -265,8 +265,7 @@ namespace ObmeNix.Models
                 return "";
             }
             // The field name is case-sensitive. A reply without "UserId" returns an empty string.
-            string sUserId = jObj["UserId"]?.ToString() ?? "";
-            return sUserId;
+            return jObj["UserId"]?.ToString() ?? "";
         }
 
         public bool CreateMenu(int agentId, string menus)
@@ -500,8 +499,7 @@ namespace ObmeNix.Models
             ASCIIEncoding enc = new ASCIIEncoding();
             byte[] dataToHash = enc.GetBytes(source);
             byte[] dataHashed = shaM.ComputeHash(dataToHash);
-            string result= BitConverter.ToString(dataHashed).Replace("-", "").ToLower();            
-            return result;
+            return BitConverter.ToString(dataHashed).Replace("-", "").ToLower();
         }
 
         /// <summary>
