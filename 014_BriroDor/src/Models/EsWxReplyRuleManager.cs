@@ -247,10 +247,9 @@ namespace BriroDor.Models
 
         private IEnumerable<EsWxReplyFill> getFillList(string str1, Object masterId)
         {
-            IEnumerable<EsWxReplyFill> list = GetAll<EsWxReplyFill>(
+            return GetAll<EsWxReplyFill>(
                 FkTableName,
                 str1 + "=@masterId", new { masterId }, "OrdNo");
-            return list;
         }
     }
 }

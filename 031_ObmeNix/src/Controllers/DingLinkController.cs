@@ -155,9 +155,8 @@ namespace ObmeNix.Controllers
         [MethodImpl(MethodImplOptions.NoInlining)]
         private string _OAuthUrl()
         {
-            string url = string.Format("https://login.dingtalk.com/oauth2/auth?redirect_uri={1}&response_type=code&client_id={0}&scope=openid&state={2}",
+            return string.Format("https://login.dingtalk.com/oauth2/auth?redirect_uri={1}&response_type=code&client_id={0}&scope=openid&state={2}",
                 StateManager.AllDingApps.FirstItem().CorpId, HttpUtility.UrlEncode(HttpContext.Request.Url.ToString()), Pubfunc.RandomString(10));
-            return url;
         }
         #endregion
 
