@@ -44,13 +44,13 @@ namespace BriroDor.Models
 
         public override EsWxReplyRule GetOne(int id)
         {
-            EsWxReplyRule o1 = base.GetOne(id);
+            EsWxReplyRule rule = base.GetOne(id);
             if (Err.ErrNumber != 0)
                 return null;
-            o1.FillList = getFillList(id);
+            rule.FillList = getFillList(id);
             if (Err.ErrNumber != 0)
                 return null;
-            return o1;
+            return rule;
         }
 
         /// <summary>
@@ -60,13 +60,13 @@ namespace BriroDor.Models
         /// <returns></returns>
         public EsWxReplyRule GetOneByNo(string no)
         {
-            EsWxReplyRule o1 = GetOneBy1Fld("No", no);
+            EsWxReplyRule rule = GetOneBy1Fld("No", no);
             if (Err.ErrNumber != 0)
                 return null;
-            o1.FillList = getFillList(o1.Id);
+            rule.FillList = getFillList(rule.Id);
             if (Err.ErrNumber != 0)
                 return null;
-            return o1;
+            return rule;
         }
 
         /// <summary>
@@ -150,7 +150,7 @@ namespace BriroDor.Models
                 var cmd = conn.CreateCommand();
                 cmd.CommandText = sql;
                 DbDataReader dr = cmd.ExecuteReader();
-                var re1 = new StringBuilder();
+                var replies = new StringBuilder();
                 if (!dr.HasRows)
                 {
                     re = "";
@@ -159,15 +159,15 @@ namespace BriroDor.Models
                 {
                     while (dr.Read())
                     {
-                        string t1 = replyRule.ReplyContent;
+                        string reply = replyRule.ReplyContent;
                         foreach (EsWxReplyFill fd in replyRule.FillList)
                         {
                             if (string.IsNullOrEmpty(fd.Expr)) continue;
-                            t1 = t1.Replace("【" + fd.Name + "】", dr[fd.Name].ToString());
+                            reply = reply.Replace("【" + fd.Name + "】", dr[fd.Name].ToString());
                         }
-                        re1.Append(t1 + "@_@");
+                        replies.Append(reply + "@_@");
                     }
-                    re = re1.ToString();
+                    re = replies.ToString();
                 }
                 dr.Close();
                 conn.Close();
@@ -245,11 +245,11 @@ namespace BriroDor.Models
             return getFillList("RuleId", ruleId);
         }
 
-        private IEnumerable<EsWxReplyFill> getFillList(string str1, Object masterId)
+        private IEnumerable<EsWxReplyFill> getFillList(string fkFldName, Object masterId)
         {
             return GetAll<EsWxReplyFill>(
                 FkTableName,
-                str1 + "=@masterId", new { masterId }, "OrdNo");
+                fkFldName + "=@masterId", new { masterId }, "OrdNo");
         }
     }
 }
