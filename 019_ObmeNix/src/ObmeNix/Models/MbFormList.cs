@@ -599,7 +599,7 @@ namespace ObmeNix.Models
             MbListRepository mbListRepository = new MbListRepository(this.m_st);
             // This throws if no function info exists for the rtId, since FormList is read without
             // a null check.
-            this.m_oLayout = mbListRepository.GetOne(funcInfoByLinkId.FormList, 0);
+            this.m_oLayout = mbListRepository.GetOne(funcInfoByLinkId.FormList, (int)CESEnum_MbListType.Forms);
         }
 
         CESError IESFormList.ErrInfo
