@@ -126,17 +126,17 @@ namespace ObmeNix.Controllers
                 ESQryRepo qryRepo = new ESQryRepo();
                 qryRepo.Connect(conn, "", "");
                 cESQrys qrys = qryRepo.GetAll();
-                MbFuncInfoRepository funcRepo_1 = new MbFuncInfoRepository();
-                funcRepo_1.Connect(conn, "", "");
-                List<MbFuncInfo> exists_1 = funcRepo_1.GetList();
-                var res_1 = qrys.Where(t => exists_1.Count(n => n.LinkId == t.Id.ToString() && n.LinkType == 1) == 0).Select(t => new
+                MbFuncInfoRepository funcRepo = new MbFuncInfoRepository();
+                funcRepo.Connect(conn, "", "");
+                List<MbFuncInfo> exists = funcRepo.GetList();
+                var res = qrys.Where(t => exists.Count(n => n.LinkId == t.Id.ToString() && n.LinkType == 1) == 0).Select(t => new
                 {
                     path = t.ClassPath,
                     id = t.Id,
                     no = t.No,
                     name = t.Name
                 });
-                return JsonConvert.SerializeObject(res_1);
+                return JsonConvert.SerializeObject(res);
             }
         }
 
