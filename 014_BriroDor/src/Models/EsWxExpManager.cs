@@ -300,8 +300,7 @@ namespace BriroDor.Models
         private void Add_Field(XmlElement parent, string fieldPath, Enum_ExpDataType dataType, string remark = "")
         {
             XmlElement fieldElem = Add_Item(parent, fieldPath, remark);
-            Enum_ExpDataType m = dataType;
-            switch (m)
+            switch (dataType)
             {
                 case Enum_ExpDataType.esDTypeNum: // '数字型
                     {
