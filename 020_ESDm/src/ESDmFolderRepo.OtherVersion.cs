@@ -763,7 +763,7 @@ public class ESDmFolderRepo : BOSet
         // Starts as true so the delete is blocked if the query throws before the flag is set.
         hasCheckOut = true;
         CLDBCommon.cESParams ps = new CLDBCommon.cESParams();
-        ps.SetInt(0, "STATE", 1, false);
+        ps.SetInt(0, "STATE", (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout, false);
         // Prefix match on PATH_ID covers documents in this folder and all of its subfolders.
         ps.SetText(1, "PATH_ID", pathId + "%", false, false, "like");
         using (CLDBCommon.IESRecordset rs = base.dba.SelectTable("ES_V_DMDOC", "1", ps))

@@ -893,7 +893,7 @@ public class ESDmFolderRepo: BOSet
 
 		isEmpty = true;
 		cESParams sqlParams = new cESParams();
-		sqlParams.SetInt(0, "STATE", 1);
+		sqlParams.SetInt(0, "STATE", (int)CESENUM_DMDOC_STATE.kDmDocStateCheckedout);
 		sqlParams.SetText(1, "PATH_ID", pathId + "%", false, false, "like");
 		IESRecordset rds = this.dba.SelectTable("ES_V_DMDOC", "1", sqlParams);
 		using (rds)

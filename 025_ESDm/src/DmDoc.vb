@@ -1106,7 +1106,7 @@ Public Class DmDoc
 
             If cancelCheckOut Then
                 '取消签出
-                If rs.fieldsInt("STATE") <> 1 Then
+                If rs.fieldsInt("STATE") <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                     If String.IsNullOrEmpty(errMsg) Then
                         errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1009), m_sDocName)
                     End If
@@ -1115,7 +1115,7 @@ Public Class DmDoc
                 End If
 
             ElseIf isCheckIn Then
-                If rs.fieldsInt("STATE") <> 1 Then
+                If rs.fieldsInt("STATE") <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                     If String.IsNullOrEmpty(errMsg) Then
                         errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1010), m_sDocName)
                     End If
@@ -1146,7 +1146,7 @@ Public Class DmDoc
                 End If
             Else
                 '签出
-                If rs.fieldsInt("STATE") = 1 Then
+                If rs.fieldsInt("STATE") = CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                     If String.IsNullOrEmpty(errMsg) Then
                         errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1012), checkOutByName)
                     End If
@@ -1174,7 +1174,7 @@ Public Class DmDoc
     Public Function CanCheckIn(Optional ByVal localPath As String = "") As Boolean
         ' Uses the in-memory state and owner without reading the database; GetOne has to be called
         ' first.
-        If m_iState <> 1 Then
+        If m_iState <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
             m_err.SetError(20418, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1010), m_sDocName))
 
             Return False
@@ -1808,7 +1808,7 @@ Public Class DmDoc
                 idx += 1 : .SetInt(idx, "CHECKOUT_BY_ID", 0)
                 idx += 1 : .SetText(idx, "CHECKOUT_BY_NAME", "")
                 idx += 1 : .SetText(idx, "CHECKOUT_TIME", "", False, True)
-                idx += 1 : .SetInt(idx, "STATE", 0)
+                idx += 1 : .SetInt(idx, "STATE", CESENUM_DMDOC_STATE.kDmDocStateReadonly)
                 idx += 1 : .SetText(idx, "CHECKOUT_KK", "")
                 ' 清空签出时的计算机和IP
                 idx += 1 : .SetText(idx, "CHECKOUT_COMPUTER_NAME", "")
@@ -1845,7 +1845,7 @@ Public Class DmDoc
                     idx += 1 : .SetInt(idx, "CHECKOUT_BY_ID", 0)
                     idx += 1 : .SetText(idx, "CHECKOUT_BY_NAME", "")
                     idx += 1 : .SetText(idx, "CHECKOUT_TIME", "", False, True)
-                    idx += 1 : .SetInt(idx, "STATE", 0)
+                    idx += 1 : .SetInt(idx, "STATE", CESENUM_DMDOC_STATE.kDmDocStateReadonly)
                     idx += 1 : .SetText(idx, "CHECKOUT_KK", "")
                     ' 清空签出时的计算机和IP
                     idx += 1 : .SetText(idx, "CHECKOUT_COMPUTER_NAME", "")
@@ -1947,12 +1947,12 @@ Public Class DmDoc
             m_iCheckoutById = m_oConnState.loginInfo.userId
             m_sCheckoutByName = m_oConnState.loginInfo.userName
             m_dCheckoutTime = Now()
-            m_iState = 1
+            m_iState = CESENUM_DMDOC_STATE.kDmDocStateCheckedout
         Else
             m_iCheckoutById = 0
             m_sCheckoutByName = ""
             m_dCheckoutTime = Now()
-            m_iState = 0
+            m_iState = CESENUM_DMDOC_STATE.kDmDocStateReadonly
         End If
     End Sub
 

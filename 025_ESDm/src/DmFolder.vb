@@ -365,7 +365,7 @@ Public Class DmFolder
             Dim condition As New cESParams
             Dim params As New cESParams
             With params
-                .SetInt(0, "STATE", 1)
+                .SetInt(0, "STATE", CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
                 ' Prefix match, so the check covers the folder at pathId and all folders below it.
                 .SetText(1, "PATH_ID", pathId & "%", , , "like")
             End With

@@ -1446,7 +1446,7 @@ Namespace ESDm
                 ' holds it. Check-in also needs the current user as holder and a matching key. A
                 ' plain checkout needs any state other than 1.
                 If cancelCheckOut Then
-                    If rs.fieldsInt("STATE", 0) <> 1 Then
+                    If rs.fieldsInt("STATE", 0) <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                         ' A non-empty errMsg replaces the default text for every refusal.
                         If String.IsNullOrEmpty(errMsg) Then
                             errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1009"), m_sDocName)
@@ -1458,7 +1458,7 @@ Namespace ESDm
                     End If
                 Else
                     If isCheckIn Then
-                        If rs.fieldsInt("STATE", 0) <> 1 Then
+                        If rs.fieldsInt("STATE", 0) <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                             If String.IsNullOrEmpty(errMsg) Then
                                 errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1010"), m_sDocName)
                             End If
@@ -1490,7 +1490,7 @@ Namespace ESDm
 
                     Else
                         '企图签出一个已签出的文档，这是不允许的
-                        If rs.fieldsInt("STATE", 0) = 1 Then
+                        If rs.fieldsInt("STATE", 0) = CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                             If String.IsNullOrEmpty(errMsg) Then
                                 errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1012"), checkOutByName)
                             End If
@@ -1522,7 +1522,7 @@ Namespace ESDm
         Public Function CanCheckIn(Optional ByVal localPath As String = "") As Boolean
 
             '该doc为已签出状态
-            If Me.m_nState <> 1 Then
+            If Me.m_nState <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                 ' Uses the state and holder already in memory, without re-reading the table.
                 Me.m_err.SetError(20418, m_err.GetErrMsg(ResourceExternal.LoadResString("R1010"), m_sDocName))
 
@@ -2509,7 +2509,7 @@ Namespace ESDm
                 arg1 = arg1 + 1
                 PPaSet.SetText(arg1, "CHECKOUT_TIME", "", False, True)
                 arg1 = arg1 + 1
-                PPaSet.SetInt(arg1, "STATE", 0)
+                PPaSet.SetInt(arg1, "STATE", CESENUM_DMDOC_STATE.kDmDocStateReadonly)
 
                 arg1 = arg1 + 1
                 PPaSet.SetText(arg1, "CHECKOUT_KK", "")
@@ -2659,12 +2659,12 @@ Namespace ESDm
                 m_nCheckoutById = m_oConnState.loginInfo.userId
                 m_sCheckoutByName = m_oConnState.loginInfo.userName
                 m_dtCheckoutTime = Now
-                m_nState = 1
+                m_nState = CESENUM_DMDOC_STATE.kDmDocStateCheckedout
             Else
                 m_nCheckoutById = 0
                 m_sCheckoutByName = ""
                 m_dtCheckoutTime = Now
-                m_nState = 0
+                m_nState = CESENUM_DMDOC_STATE.kDmDocStateReadonly
             End If
 
         End Sub

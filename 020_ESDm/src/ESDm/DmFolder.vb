@@ -370,7 +370,7 @@ Public Class DmFolder
             ret = True
             Dim params As New cESParams
 
-            params.SetInt(0, "STATE", 1)
+            params.SetInt(0, "STATE", CESENUM_DMDOC_STATE.kDmDocStateCheckedout)
             ' STATE = 1 is the state counted as checked out here. The prefix match on PATH_ID
             ' covers the folder and all its subfolders.
             params.SetText(1, "PATH_ID", pathId & "%", False, False, "like")
