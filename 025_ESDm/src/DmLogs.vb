@@ -235,8 +235,8 @@ Public Class DmLogs
                                        "LOG_DESC", "OP_SPEC", "DOC_REVISION", "OP_TIME", "USER_NAME"}, ",") & _
                     ",ISNULL(c.REVISION,ISNULL(d.REVISION,0)) as VER_EXISTS" & _
                     " from ES_DMLOG a,ES_DMLOG_DETAIL b" & _
-                    " left join ES_DMDOC_HISTORY c on c.DOC_ID = b.OBJECT_ID and c.REVISION=DOC_REVISION and b.OBJECT_TYPE=" & 3 & _
-                    " left join ES_DMDOC d on d.DOC_ID  = b.OBJECT_ID and d.REVISION=DOC_REVISION and b.OBJECT_TYPE=" & 3 & _
+                    " left join ES_DMDOC_HISTORY c on c.DOC_ID = b.OBJECT_ID and c.REVISION=DOC_REVISION and b.OBJECT_TYPE=" & CESENUM_DMLOG_OBJTYPE.kObjIsDoc & _
+                    " left join ES_DMDOC d on d.DOC_ID  = b.OBJECT_ID and d.REVISION=DOC_REVISION and b.OBJECT_TYPE=" & CESENUM_DMLOG_OBJTYPE.kObjIsDoc & _
                     " where b.LOG_ID = a.LOG_ID"
 
 
