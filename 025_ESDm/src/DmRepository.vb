@@ -1036,25 +1036,25 @@ Public Class DmRepository
     ''' </summary>
     Private Function CreateNfsSubDir() As Boolean
         If Not NfsWrapper.Instance.Mk( _
-                m_sServer, CInt(m_iPort), m_sWinUser, m_sWinUserPwd, _
+                m_sServer, m_iPort, m_sWinUser, m_sWinUserPwd, _
                 m_sPhypath, "") Then
             m_err.CheckExecIsOk(NfsWrapper.Instance)
             Return  False
         End If
         If Not NfsWrapper.Instance.Mk( _
-                m_sServer, CInt(m_iPort), m_sWinUser, m_sWinUserPwd, _
+                m_sServer, m_iPort, m_sWinUser, m_sWinUserPwd, _
                 m_sPhypath, "trunk") Then
             m_err.CheckExecIsOk(NfsWrapper.Instance)
             Return  False
         End If
         If Not NfsWrapper.Instance.Mk( _
-                m_sServer, CInt(m_iPort), m_sWinUser, m_sWinUserPwd, _
+                m_sServer, m_iPort, m_sWinUser, m_sWinUserPwd, _
                 m_sPhypath, "history") Then
             m_err.CheckExecIsOk(NfsWrapper.Instance)
             Return  False
         End If
         If Not NfsWrapper.Instance.Mk( _
-                m_sServer, CInt(m_iPort), m_sWinUser, m_sWinUserPwd, _
+                m_sServer, m_iPort, m_sWinUser, m_sWinUserPwd, _
                 m_sPhypath, "baseline") Then
             m_err.CheckExecIsOk(NfsWrapper.Instance)
             Return  False

@@ -461,13 +461,13 @@ internal class ESDmAuthRepo : BOSet
             {
                 if (!rst.eof)
                 {
-                    x.r = (int)rst.get_fieldsInt("r", 0) == 1;
-                    x.c = (int)rst.get_fieldsInt("c", 0) == 1;
-                    x.u = (int)rst.get_fieldsInt("u", 0) == 1;
-                    x.d = (int)rst.get_fieldsInt("d", 0) == 1;
-                    x.m = (int)rst.get_fieldsInt("m", 0) == 1;
-                    x.saveAs = (int)rst.get_fieldsInt("SaveAs", 0) == 1;
-                    x.onlineR = (int)rst.get_fieldsInt("OnlineR", 0) == 1;
+                    x.r = rst.get_fieldsInt("r", 0) == 1;
+                    x.c = rst.get_fieldsInt("c", 0) == 1;
+                    x.u = rst.get_fieldsInt("u", 0) == 1;
+                    x.d = rst.get_fieldsInt("d", 0) == 1;
+                    x.m = rst.get_fieldsInt("m", 0) == 1;
+                    x.saveAs = rst.get_fieldsInt("SaveAs", 0) == 1;
+                    x.onlineR = rst.get_fieldsInt("OnlineR", 0) == 1;
                 }
             }
             return true;
@@ -517,15 +517,15 @@ internal class ESDmAuthRepo : BOSet
                     while (!rst.eof)
                     {
                         folder = new ESDmFolder();
-                        folder.FolderId = (int)rst.get_fieldsInt("FOLDER_ID", 0);
+                        folder.FolderId = rst.get_fieldsInt("FOLDER_ID", 0);
                         folder.PathId = rst.get_fieldsText("PATH_ID", "");
-                        folder.UseAuth.r = (int)rst.get_fieldsInt("r", 0) == 1;
-                        folder.UseAuth.c = (int)rst.get_fieldsInt("c", 0) == 1;
-                        folder.UseAuth.u = (int)rst.get_fieldsInt("u", 0) == 1;
-                        folder.UseAuth.d = (int)rst.get_fieldsInt("d", 0) == 1;
-                        folder.UseAuth.m = (int)rst.get_fieldsInt("m", 0) == 1;
-                        folder.UseAuth.saveAs = (int)rst.get_fieldsInt("SaveAs", 0) == 1;
-                        folder.UseAuth.onlineR = (int)rst.get_fieldsInt("OnlineR", 0) == 1;
+                        folder.UseAuth.r = rst.get_fieldsInt("r", 0) == 1;
+                        folder.UseAuth.c = rst.get_fieldsInt("c", 0) == 1;
+                        folder.UseAuth.u = rst.get_fieldsInt("u", 0) == 1;
+                        folder.UseAuth.d = rst.get_fieldsInt("d", 0) == 1;
+                        folder.UseAuth.m = rst.get_fieldsInt("m", 0) == 1;
+                        folder.UseAuth.saveAs = rst.get_fieldsInt("SaveAs", 0) == 1;
+                        folder.UseAuth.onlineR = rst.get_fieldsInt("OnlineR", 0) == 1;
                         // Folders are keyed by the folder id as a string; if the view returns the
                         // same folder twice, the Add receives a duplicate key.
                         folders.Add(folder.FolderId.ToString(), folder, folder.FolderId);

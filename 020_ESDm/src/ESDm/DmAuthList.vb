@@ -61,7 +61,7 @@ Namespace ESDm
 
                 Dim kName As String = ""
                 ' bIncludeInheritance picks the view that also returns inherited entries.
-                If CBool(bIncludeInheritance) Then
+                If bIncludeInheritance Then
                     kName = "ES_V_DMAUTH_ALL"
                 Else
                     kName = "ES_V_DMAUTH"

@@ -163,7 +163,7 @@ Public Class DmDocLocal
             ' returns False.
             If (".prt|.asm|.drw|.frm|.lay|.sec|.dgm|.rep|.mrk|.igs|.des|.stl|.wrl|.set|.vda|.stp|.stl|.obj" _
 & "|.PRT|.ASM|.DRW|.FRM|.LAY|.SEC|.DGM|.REP|.MRK|.IGS|.DES|.STL|.WRL|.SET|.VDA|.STP|.STL|.OBJ").Contains(sLocalPath.Substring(sLocalPath.Length - 4, 4)) Then
-                Call oParams.SetText(0, "LOCAL_PATH", CType(sLocalPath + "%", String), False, False, "like")
+                Call oParams.SetText(0, "LOCAL_PATH", sLocalPath + "%", False, False, "like")
             ElseIf sLocalPath.LastIndexOf(".") >= 0 AndAlso IsNumeric(sLocalPath.Substring(sLocalPath.LastIndexOf(".") + 1)) AndAlso _
                 (sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".prt") Or sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".PRT") Or _
                 sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".asm") Or sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")).EndsWith(".ASM") Or _
@@ -171,9 +171,9 @@ Public Class DmDocLocal
                 ' A numeric suffix after a .prt, .asm or .sec name is dropped before matching. For
                 ' example, "part.asm.12" is searched as "part.asm%". A path with no dot skips this
                 ' branch and is matched exactly below.
-                Call oParams.SetText(0, "LOCAL_PATH", CType(sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")) + "%", String), False, False, "like")
+                Call oParams.SetText(0, "LOCAL_PATH", sLocalPath.Substring(0, sLocalPath.LastIndexOf(".")) + "%", False, False, "like")
             Else
-                Call oParams.SetText(0, "LOCAL_PATH", CType(sLocalPath, String), False, False, Nothing)
+                Call oParams.SetText(0, "LOCAL_PATH", sLocalPath, False, False, Nothing)
             End If
 
 
