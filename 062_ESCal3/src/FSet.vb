@@ -104,7 +104,7 @@ Partial Public Class FSet
                 If token And (index <> 0) Then numI &= unit(0)
             End If
 
-            Dim jiao_fen As Integer = CInt(posi)
+            Dim jiao_fen As Integer = posi
             Select Case jiao_fen
                 Case 0
                     If numI <> "" Then numD = "整"
@@ -950,7 +950,7 @@ Partial Public Class FSet
                     Continue For
                 Else
                     If i <> 2 Then txt = txt & delimiter
-                    txt = CStr(txt & args(i))
+                    txt = txt & args(i)
                 End If
             Next
             Return txt

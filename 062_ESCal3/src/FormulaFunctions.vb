@@ -133,7 +133,7 @@ Module FormulaFunctions
             ' Time as a fraction of a day, rounded to 10 places. For example, 6:00 gives
             ' 21,600,000 / 86,400,000 = 0.25.
             nValueMonitor = Format(CDbl(nHour * csHour + nMinute * csMinute + nSecond * csSecond) / csDay, "0.0000000000")
-            ToSerialDate = nDay + CDbl(nValueMonitor)
+            ToSerialDate = nDay + nValueMonitor
         End If
 
     End Function
