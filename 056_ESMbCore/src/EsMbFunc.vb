@@ -616,10 +616,10 @@ Public Class EsMbFunc
 
             Dim fx As Xml.XmlElement = xmlDoc.CreateElement("MbFunc")
             With fx
-                .SetAttribute("FuncName", CStr(m_sFuncName))
+                .SetAttribute("FuncName", m_sFuncName)
                 .SetAttribute("LinkType", CStr(m_iLinkType))
                 .SetAttribute("OpType", CStr(m_iOpType))
-                .SetAttribute("LinkName", CStr(m_sLinkName))
+                .SetAttribute("LinkName", m_sLinkName)
                 .SetAttribute("MpName", strMpName)
                 .SetAttribute("DirectFill", CStr(m_iDirectFill))
                 .SetAttribute("Enable", CStr(m_iEnable))
