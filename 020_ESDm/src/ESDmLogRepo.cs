@@ -371,8 +371,7 @@ public class ESDmLogRepo : BOSet
 
             // pageSize, pageIndex and rowCount pass straight to the paging helper; rowCount is
             // filled in by it.
-            IESRecordset oRs = SqlHelper.getPageData(dba, sSql, pageSize, pageIndex, ref rowCount, st.dbMajorVersion, false, false, oParams);
-            return oRs;
+            return SqlHelper.getPageData(dba, sSql, pageSize, pageIndex, ref rowCount, st.dbMajorVersion, false, false, oParams);
         }
         catch (Exception ex)
         {

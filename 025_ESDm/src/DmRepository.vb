@@ -168,12 +168,10 @@ Public Class DmRepository
     Private Const cstWinUserPwdKey As String = "<WIN_USER_PWD_KEY>"
 
     Public Shared Function EncrpytWinUserPwd(ByVal v As String) As String
-        Dim r As String = EncryptMessage(v, cstWinUserPwdKey)
-        Return r
+        Return EncryptMessage(v, cstWinUserPwdKey)
     End Function
     Friend Shared Function DecrpytWinUserPwd(ByVal v As String) As String
-        Dim r As String = DecryptMessage(v, cstWinUserPwdKey)
-        Return r
+        Return DecryptMessage(v, cstWinUserPwdKey)
     End Function
 
 
