@@ -443,8 +443,7 @@ Partial Public Class FSet
 
 
     Private Function getYEARFRAC(ByVal dts As Date, ByVal dte As Date) As Integer
-        Dim retVal As Integer = DateDiff("yyyy", dts, dte) + (DateTime.Compare(dte, DateSerial(Year(dte), Month(dts), Day(dts))) < 0)
-        Return retVal
+        Return DateDiff("yyyy", dts, dte) + (DateTime.Compare(dte, DateSerial(Year(dte), Month(dts), Day(dts))) < 0)
     End Function
     Private Function getYEARFRAC(ByVal dts As Date) As Integer
         Dim retVal As Integer
@@ -663,8 +662,7 @@ Partial Public Class FSet
                 End If
             End If
 
-            Dim ret = cell2 * num
-            Return ret
+            Return cell2 * num
         Catch e As Exception
             Return ""
         End Try
