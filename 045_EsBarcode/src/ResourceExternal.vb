@@ -10,8 +10,7 @@ Public Class ResourceExternal
     End Enum
 
     Friend Shared Function LoadResString(ByVal name As String) As String
-        Dim str As String = LoadResString(name, "")
-        Return str
+        Return LoadResString(name, "")
     End Function
 
     Friend Shared Function LoadResString(ByVal name As String, ByVal defaultText As String) As String
