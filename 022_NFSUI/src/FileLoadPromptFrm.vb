@@ -60,7 +60,7 @@ Public Class FileLoadPromptFrm
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        Dim info As New Module1.SHFILEINFO
+        Dim info As New FileDisplayHelpers.SHFILEINFO
         Dim resp As Long
         Dim icn As Icon
         Dim bm As Bitmap
@@ -77,13 +77,13 @@ Public Class FileLoadPromptFrm
             ProgressBar1.Value = CurClass.percent
             ' &H100 asks for the file's icon; the handle is the caller's to free, so it is
             ' destroyed once copied into a bitmap.
-            resp = Module1.SHGetFileInfo(CurClass.local_path, 0, info, Runtime.InteropServices.Marshal.SizeOf(info), &H100)
+            resp = FileDisplayHelpers.SHGetFileInfo(CurClass.local_path, 0, info, Runtime.InteropServices.Marshal.SizeOf(info), &H100)
             If resp Then
                 icn = Icon.FromHandle(info.hIcon)
                 bm = icn.ToBitmap
                 If PictureBox1.Image IsNot Nothing Then PictureBox1.Image.Dispose()
                 PictureBox1.Image = bm
-                Module1.DestroyIcon(info.hIcon)
+                FileDisplayHelpers.DestroyIcon(info.hIcon)
             Else
                 If PictureBox1.Image IsNot Nothing Then PictureBox1.Image.Dispose()
                 PictureBox1.Image = Nothing

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Shared helpers of the transfer panels: sizes and times as text, and the file icon lookup.
 ''' </summary>
-Module Module1
+Module FileDisplayHelpers
 
     Public Structure SHFILEINFO
         Public hIcon As IntPtr
