@@ -187,7 +187,7 @@ public class ESDmBaseLineRepo : BOSet
         }
 
         var ret = this.GetLog_();
-        ret.__n38c8f3effe1042ceaf106154();
+        ret.InitializeState();
 
         return ret;
     }
