@@ -80,14 +80,14 @@ Public MustInherit Class Bo
             ' created.
             If m_oConnState.assigned = 0 Then
                 '参数没有赋值
-                m_err.SetError(10000, ResourceExternal.LoadResString("R1052"), Me.ToString)
+                m_err.SetError(kCesErrBoConnNotExists, ResourceExternal.LoadResString("R1052"), Me.ToString)
                 Return (False)
             End If
 
             m_oDba = m_oDBAccessorCreator.CreateAccessor(m_oConnState.server, m_oConnState.port, m_oConnState.db, m_oConnState.token, (m_oConnState.isLocal <> 0), m_oConnState.loginInfo.appNo = 2 OrElse m_oConnState.loginInfo.appNo = 3, m_oConnState.loginInfo.sesId)
             If m_oDba Is Nothing Then
                 '连接到数据库失败
-                m_err.SetError(10006, ResourceExternal.LoadResString("R1053"), Me.ToString)
+                m_err.SetError(kCesErrBoCreateDbaError, ResourceExternal.LoadResString("R1053"), Me.ToString)
                 Return (False)
             End If
 
@@ -95,7 +95,7 @@ Public MustInherit Class Bo
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(10005, ex.Message)
+            m_err.SetError(kCesErrBoFnConnect, ex.Message)
         End Try
         Return False
     End Function
@@ -108,7 +108,7 @@ Public MustInherit Class Bo
             m_oDba = m_oDBAccessorCreator.CreateAccessor_Local(m_sLocalDBKey, m_sLocalDBFile)
             If m_oDba Is Nothing Then
                 '连接到本地库失败
-                m_err.SetError(10008, ResourceExternal.LoadResString("R1054"), Me.ToString)
+                m_err.SetError(kCesErrBoCreateLocalDbaError, ResourceExternal.LoadResString("R1054"), Me.ToString)
                 Return (False)
             End If
 
@@ -116,7 +116,7 @@ Public MustInherit Class Bo
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(10007, ex.Message)
+            m_err.SetError(kCesErrBoFnConnectLocal, ex.Message)
         End Try
         Return False
     End Function
@@ -165,13 +165,13 @@ Public MustInherit Class Bo
                 Return (True)
             Else
                 '编码重复，请更换编码
-                m_err.SetError(10003, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), v), Me.ToString)
+                m_err.SetError(kCesErrBoAKExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), v), Me.ToString)
                 Return (False)
             End If
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(10004, ex.Message)
+            m_err.SetError(kCesErrBoFnCheckAKIsUnique, ex.Message)
         End Try
         Return False
     End Function

@@ -81,7 +81,7 @@ Public Class DmAuthList
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As System.Exception
-            m_err.SetError(20300, ex.Message)
+            m_err.SetError(kCesErrDmAuthListFnGetAllOnDesign, ex.Message)
         End Try
         Return False
     End Function  'GetAllOnDesign
@@ -172,7 +172,7 @@ Public Class DmAuthList
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As System.Exception
-            m_err.SetError(20301, ex.Message)
+            m_err.SetError(kCesErrDmAuthListFnFnGetFolderUseAuth, ex.Message)
         End Try
         Return False
     End Function  'GetFolderUseAuth
@@ -276,7 +276,7 @@ L_CommitTrans:
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As System.Exception
-            m_err.SetError(20302, ex.Message)
+            m_err.SetError(kCesErrDmAuthListFnSave, ex.Message)
         End Try
         Return False
     End Function  'Save
@@ -340,7 +340,7 @@ L_CommitTrans:
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As System.Exception
-            m_err.SetError(20303, ex.Message)
+            m_err.SetError(kCesErrDmAuthListFnSaveManager, ex.Message)
         End Try
         Return False
     End Function  'SaveManager
@@ -377,7 +377,7 @@ L_CommitTrans:
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As System.Exception
-            m_err.SetError(20304, ex.Message)
+            m_err.SetError(kCesErrDmAuthListFnGetManager, ex.Message)
         End Try
         Return False
     End Function  'GetManager

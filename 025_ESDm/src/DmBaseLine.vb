@@ -109,7 +109,7 @@ Public Class DmBaseLine
                 Return False
             End If
             If rs.eof Then
-                m_err.SetError(20501, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))
+                m_err.SetError(kCesErrDmBaseLineNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))
                 Return False
             End If
             SetPropFromRs(rs)
@@ -117,7 +117,7 @@ Public Class DmBaseLine
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20500, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnGetOne, ex.Message)
         End Try
     End Function
 
@@ -271,7 +271,7 @@ Public Class DmBaseLine
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20506, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnGetAllDocs, ex.Message)
         End Try
     End Function
 #End Region
@@ -304,7 +304,7 @@ Public Class DmBaseLine
                     Return False
                 End If
                 If oRs.eof Then
-                    m_err.SetError(20501, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))
+                    m_err.SetError(kCesErrDmBaseLineNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))
                     Return False
                 End If
                 m_sBaseLineName = oRs.fieldsText("BASELINE_NAME")
@@ -331,7 +331,7 @@ Public Class DmBaseLine
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20504, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnDelete, ex.Message)
         Finally
             m_sBaseLineName = ownName
             m_iRepositoryId = ownRepositoryId
@@ -383,7 +383,7 @@ Public Class DmBaseLine
             End If
             ' A duplicate name returns False with 20502. Query errors and exceptions also
             ' return False, so read the error state to tell them apart.
-            m_err.SetError(20502, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), baseLineName), Me.ToString())
+            m_err.SetError(kCesErrDmBaseLineNameExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), baseLineName), Me.ToString())
             Return False
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
@@ -427,7 +427,7 @@ Public Class DmBaseLine
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20507, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnDownLoad, ex.Message)
         End Try
     End Function
 #End Region
@@ -485,7 +485,7 @@ Public Class DmBaseLines
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20508, ex.Message)
+            m_err.SetError(kCesErrDmBaseLinesFnGetAll, ex.Message)
         End Try
     End Function
 #End Region

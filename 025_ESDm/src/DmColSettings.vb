@@ -79,7 +79,7 @@ Public Class DmColSettings
         Catch oEx As System.Runtime.InteropServices.COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20509, ex.Message, "")
+            m_err.SetError(kCesErrDmColSettingsFnGetAll, ex.Message, "")
         End Try
         Return False
     End Function
@@ -124,7 +124,7 @@ Public Class DmColSettings
         Catch oEx As System.Runtime.InteropServices.COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20510, ex.Message, "")
+            m_err.SetError(kCesErrDmColSettingsFnSave, ex.Message, "")
         End Try
 
         Return False
@@ -163,7 +163,7 @@ Public Class DmColSettings
         Catch oEx As System.Runtime.InteropServices.COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20511, ex.Message, "")
+            m_err.SetError(kCesErrDmColSettingsFnDelete, ex.Message, "")
         End Try
 
         Return False

@@ -598,7 +598,7 @@ Public Class DmDoc
         Catch excp As COMException
             m_err.SetError(excp)
         Catch excp As Exception
-            m_err.SetError(20402, excp.Message)
+            m_err.SetError(kCesErrDmDocFnGetOne, excp.Message)
         End Try
 
         Return False
@@ -1175,13 +1175,13 @@ Public Class DmDoc
         ' Uses the in-memory state and owner without reading the database; GetOne has to be called
         ' first.
         If m_iState <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
-            m_err.SetError(20418, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1010), m_sDocName))
+            m_err.SetError(kCesErrDmDocNotCheckedOut, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1010), m_sDocName))
 
             Return False
         End If
 
         If m_iCheckoutById <> m_oConnState.loginInfo.userId Then
-            m_err.SetError(20419, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1011), m_sCheckoutByName))
+            m_err.SetError(kCesErrDmDocCheckedOutByNotValid, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1011), m_sCheckoutByName))
             Return False
         End If
 
@@ -1191,7 +1191,7 @@ Public Class DmDoc
             Return False
         End If
         If String.IsNullOrEmpty(m_sLocalPath) Then
-            m_err.SetError(20418, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1013), m_sDocName))
+            m_err.SetError(kCesErrDmDocNotCheckedOut, m_err.GetErrMsg(ResourceExternal.LoadResString(ResourceExternal.gcResStr_R1013), m_sDocName))
             Return False
         End If
 

@@ -108,7 +108,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -207,7 +207,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -383,7 +383,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -397,7 +397,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -412,7 +412,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -426,7 +426,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -440,7 +440,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -465,7 +465,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20421, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetDocLocalInfo, oEx.Message)
            End Try
            Return False
        End Function
@@ -481,7 +481,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -497,7 +497,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function
@@ -513,7 +513,7 @@ Public Class DmDocs
            Catch oEx As System.Runtime.InteropServices.COMException
                m_err.SetError(oEx)
            Catch oEx As Exception
-               m_err.SetError(20420, oEx.Message)
+               m_err.SetError(kCesErrDmDocsFnGetAll, oEx.Message)
            End Try
            Return False
        End Function

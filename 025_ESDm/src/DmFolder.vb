@@ -241,7 +241,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As System.Exception
-            m_err.SetError(20001, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnSave, ex.Message)
         End Try
         Return False
     End Function
@@ -260,7 +260,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As System.Exception
-            m_err.SetError(20002, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnGetOne, ex.Message)
         End Try
         Return False
     End Function
@@ -291,7 +291,7 @@ Public Class DmFolder
             Dim hasCheckedOut As Boolean = True
             If Not HasCheckedOutDoc(m_sPathId, hasCheckedOut) Then Return False
             If hasCheckedOut Then
-                m_err.SetError(20004, ResourceExternal.LoadResString("R1032")) 'ES_R1032=有被检出的文件，不能删除
+                m_err.SetError(kCesErrDmFolderDeleteHasCheckedOut, ResourceExternal.LoadResString("R1032")) 'ES_R1032=有被检出的文件，不能删除
                 Return False
             End If
 
@@ -352,7 +352,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20003, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnDelete, ex.Message)
         End Try
         Return False
     End Function
@@ -377,7 +377,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20012, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnHasCheckedOutDoc, ex.Message)
         End Try
         Return False
     End Function
@@ -393,7 +393,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20013, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnNewRoot, ex.Message)
         End Try
 
         Return False
@@ -449,7 +449,7 @@ Public Class DmFolder
             End If
             If Not m_err.CheckExecIsOk(m_oDba) Then Return False
             If rs.rowCount > 0 Then
-                m_err.SetError(20005, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), newName),
+                m_err.SetError(kCesErrDmFolderNameExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), newName),
                                Me.ToString)
                 Return False
             End If
@@ -458,7 +458,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20006, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnCheckNameIsUnique, ex.Message)
         End Try
         Return False
     End Function
@@ -498,7 +498,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20007, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnGetAuthOnDesign, ex.Message)
         End Try
         Return False
     End Function
@@ -522,7 +522,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20008, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnGetUseAuth, ex.Message)
         End Try
         Return False
     End Function
@@ -542,7 +542,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20009, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnSaveAuth, ex.Message)
         End Try
         Return False
     End Function
@@ -564,7 +564,7 @@ Public Class DmFolder
             End If
             Return True
         Catch ex As Exception
-            m_err.SetError(20016, ex.Message)
+            m_err.SetError(kCesErrDmForlderCheckHasCheckOut, ex.Message)
         End Try
 
         Return False
@@ -604,7 +604,7 @@ Public Class DmFolder
             rs = m_oDba.SelectTable("ES_V_DMFOLDER", "*", params)
             If Not m_err.CheckExecIsOk(m_oDba, ToString) Then Return False
             If rs.eof Then
-                m_err.SetError(20011, sMsg)
+                m_err.SetError(kCesErrDmFolderNotExists, sMsg)
                 Return False
             End If
             SetPropFromRs(rs)
@@ -612,7 +612,7 @@ Public Class DmFolder
         Catch e As COMException
             m_err.SetError(e)
         Catch ex As Exception
-            m_err.SetError(20002, ex.Message)
+            m_err.SetError(kCesErrDmFolderFnGetOne, ex.Message)
         End Try
         Return False
     End Function
@@ -719,7 +719,7 @@ Public Class DmFolder
             Return False
         End If
         If Not fua.w Then
-            m_err.SetError(20010, m_err.GetErrMsg(ResourceExternal.LoadResString("R1035"), m_sFolderName))
+            m_err.SetError(kCesErrDmFolderNoWriteAuth, m_err.GetErrMsg(ResourceExternal.LoadResString("R1035"), m_sFolderName))
             Return False
         End If
         Return True

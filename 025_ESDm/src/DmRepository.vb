@@ -307,7 +307,7 @@ Public Class DmRepository
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20101, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnSave, ex.Message)
         End Try
 
         Return False
@@ -328,7 +328,7 @@ Public Class DmRepository
 
             ' An id with no row fails with error 20102, and the message carries the requested id.
             If rs.eof Then
-                m_err.SetError(20102, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), repoId))
+                m_err.SetError(kCesErrDmRepositoryGetOneNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), repoId))
                 Return False
             End If
 
@@ -338,7 +338,7 @@ Public Class DmRepository
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20103, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnGetOne, ex.Message)
         End Try
 
         Return False
@@ -362,7 +362,7 @@ Public Class DmRepository
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20104, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnSaveManager, ex.Message)
         End Try
 
         Return False
@@ -385,7 +385,7 @@ Public Class DmRepository
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20105, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnGetManager, ex.Message)
         End Try
 
         Return False
@@ -461,7 +461,7 @@ Public Class DmRepository
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20106, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnDelete, ex.Message)
         End Try
 
         Return bRet
@@ -502,12 +502,12 @@ Public Class DmRepository
             If rs.rowCount = 0 Then
                 Return True
             Else
-                m_err.SetError(20108, m_err.GetErrMsg(ResourceExternal.LoadResString("R1044"), m_sPhypath), ToString)
+                m_err.SetError(kCesErrDmRepositoryPhypathExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1044"), m_sPhypath), ToString)
             End If
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20107, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnCheckPhypathIsValid, ex.Message)
         End Try
 
         Return False
@@ -551,7 +551,7 @@ Public Class DmRepository
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20109, ex.Message)
+            m_err.SetError(kCesErrDmRepositoryFnGetFilesInfo, ex.Message)
         End Try
 
         Return False
@@ -636,7 +636,7 @@ Public Class DmRepository
             Dim freeSpace As Long = CLng(diskNode.GetAttribute("freeSpace"))
             ' "/" is floating-point division, so a freeSpace of 1536 compares as 1.5, not 1.
             If freeSpace / 1024 < totalSize Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
                 Return false
             End If
 
@@ -693,7 +693,7 @@ Public Class DmRepository
             Dim diskNode As Xml.XmlElement = xmlDoc.SelectSingleNode("//disk[@name = '" + Dir.Substring(0, 2) + "']")
             Dim freeSpace As Long = CLng(diskNode.GetAttribute("freeSpace"))
             If freeSpace / 1024 < totalSize Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
                 Return false
             End If
 
@@ -744,7 +744,7 @@ Public Class DmRepository
             Dim diskNode As Xml.XmlElement = xmlDoc.SelectSingleNode("//disk[@name = '" + Dir.Substring(0, 2) + "']")
             Dim freeSpace As Long = CLng(diskNode.GetAttribute("freeSpace"))
             If freeSpace / 1024 < totalSize Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
                 Return false
             End If
 
@@ -797,7 +797,7 @@ Public Class DmRepository
             Dim diskNode As Xml.XmlElement = xmlDoc.SelectSingleNode("//disk[@name = '" + Dir.Substring(0, 2) + "']")
             Dim freeSpace As Long = CLng(diskNode.GetAttribute("freeSpace"))
             If freeSpace / 1024 < totalSize Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), ToString)
                 Return false
             End If
 

@@ -137,7 +137,7 @@ Public Class DmSetting
 		Catch ex As System.Runtime.InteropServices.COMException
 			m_err.SetError(ex)
 		Catch ex As Exception
-			m_err.SetError(20601, ex.Message)
+			m_err.SetError(kCesErrDmSettingFnLoad, ex.Message)
 		End Try
 		Return False
 	End Function
@@ -186,7 +186,7 @@ Public Class DmSetting
 		Catch ex As System.Runtime.InteropServices.COMException
 			m_err.SetError(ex)
 		Catch ex As Exception
-			m_err.SetError(20602, ex.Message)
+			m_err.SetError(kCesErrDmSettingFnSave, ex.Message)
 		End Try
 		Return False
 	End Function

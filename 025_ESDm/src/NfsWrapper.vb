@@ -110,7 +110,7 @@ Public Class NfsWrapper
             ' COM errors keep their own number. Everything else gets this method's code.
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20201, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnConnect, oE.Message, "")
         End Try
         Return False
 
@@ -149,7 +149,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20202, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnMk, oE.Message, "")
         End Try
         Return False
     End Function
@@ -176,7 +176,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20203, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnUploadFile, oE.Message, "")
         End Try
         Return False
     End Function
@@ -207,7 +207,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20204, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnRenameFile, oE.Message, "")
         End Try
         Return False
     End Function
@@ -235,7 +235,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20205, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnDownFile, oE.Message, "")
         End Try
         Return False
     End Function
@@ -261,7 +261,7 @@ Public Class NfsWrapper
                 Me.m_err.SetError(oSecurityException, -1)
                 Return False
             Catch oE As Exception
-                Me.m_err.SetError(20205, oE.Message, "")
+                Me.m_err.SetError(kCesErrNfsWrapperFnDownFile, oE.Message, "")
                 Return False
             End Try
 
@@ -272,9 +272,9 @@ Public Class NfsWrapper
                     ' These NFS codes are mapped to 20209 with a server and port message. 10035
                     ' below is mapped to 20210, the same not-found error used for rejected paths.
                     If (Me.m_oNfsCmd.ErrNumber = 10061) Or (Me.m_oNfsCmd.ErrNumber = 10060) Then
-                        Me.m_err.CheckExecIsOk(20209, ResourceExternal.LoadResString("R0", "[" & server & "]上面的服务未启动或端口号[" & port & "]未开放。"), Me.ToString)
+                        Me.m_err.CheckExecIsOk(kCesErrNfsWrapperServerPort, ResourceExternal.LoadResString("R0", "[" & server & "]上面的服务未启动或端口号[" & port & "]未开放。"), Me.ToString)
                     ElseIf Me.m_oNfsCmd.ErrNumber = 10035 Then
-                        Me.m_err.CheckExecIsOk(20210, ResourceExternal.LoadResString("R0", "文档或目录不存在。"), Me.ToString)
+                        Me.m_err.CheckExecIsOk(kCesErrNfsWrapperDownLoad, ResourceExternal.LoadResString("R0", "文档或目录不存在。"), Me.ToString)
                     Else
                         Me.m_err.CheckExecIsOk(Me.m_oNfsCmd.ErrNumber, Me.m_oNfsCmd.ErrDesc, Me.ToString)
                     End If
@@ -286,7 +286,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20205, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnDownFile, oE.Message, "")
         End Try
         Return False
 
@@ -319,7 +319,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20206, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnCopyFileTo, oE.Message, "")
         End Try
         Return False
     End Function
@@ -344,7 +344,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20207, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnDeleteFile, oE.Message, "")
         End Try
         Return False
     End Function
@@ -371,7 +371,7 @@ Public Class NfsWrapper
         Catch oE As COMException
             Me.m_err.SetError(oE)
         Catch oE As Exception
-            Me.m_err.SetError(20208, oE.Message, "")
+            Me.m_err.SetError(kCesErrNfsWrapperFnRenameFolder, oE.Message, "")
         End Try
         Return False
 

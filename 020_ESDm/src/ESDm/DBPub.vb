@@ -78,7 +78,7 @@ Public Class DBPub
             End If
 
             If rs.eof Then
-                m_err.SetError(10100, m_err.GetErrMsg(ResourceExternal.LoadResString("R1057"), idName))
+                m_err.SetError(kCesErrDBPubSysIdNotDefine, m_err.GetErrMsg(ResourceExternal.LoadResString("R1057"), idName))
                 Exit Function
             End If
             idValue = rs.Fields(0)
@@ -86,7 +86,7 @@ Public Class DBPub
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(10102, ex.Message)
+            m_err.SetError(kCesErrDBPubFnGetSysId, ex.Message)
         End Try
     End Function
 
@@ -122,7 +122,7 @@ Public Class DBPub
             End If
 
             If rs.eof Then
-                m_err.SetError(10100, m_err.GetErrMsg(ResourceExternal.LoadResString("R1057"), idName))
+                m_err.SetError(kCesErrDBPubSysIdNotDefine, m_err.GetErrMsg(ResourceExternal.LoadResString("R1057"), idName))
                 Exit Function
             End If
             idValue = rs.fieldsInt(0)
@@ -184,7 +184,7 @@ Public Class DBPub
                     Exit Function
                 End If
                 If rs.eof Then
-                    m_err.SetError(10108, ResourceExternal.LoadResString("R1058"), ToString)
+                    m_err.SetError(kCesErrDBPubSesNotExists, ResourceExternal.LoadResString("R1058"), ToString)
                     Exit Function
                 End If
                 nUserId = rs.fieldsInt(0)
@@ -205,7 +205,7 @@ Public Class DBPub
                 Exit Function
             End If
             If rs.eof Then
-                m_err.SetError(10106, m_err.GetErrMsg(ResourceExternal.LoadResString("R1059"), nUserId), ToString)
+                m_err.SetError(kCesErrDBPubUserNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1059"), nUserId), ToString)
                 Exit Function
             End If
             sysVar.userId = nUserId
@@ -242,7 +242,7 @@ Public Class DBPub
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(10107, ex.Message)
+            m_err.SetError(kCesErrDBPubFnGetSysVar, ex.Message)
         End Try
     End Function
 
