@@ -384,7 +384,7 @@ Namespace ESDm
             Catch oe As COMException
                 m_err.SetError(oe)
             Catch ex As Exception
-                m_err.SetError(20302, ex.Message)
+                m_err.SetError(kCesErrDmAuthListFnSave, ex.Message)
             End Try
             Save = False
 

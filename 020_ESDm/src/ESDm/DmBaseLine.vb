@@ -165,7 +165,7 @@ Public Class DmBaseLine
             If Not m_err.CheckExecIsOk(m_oDba) Then GetOne = False : Exit Function      '出错
             ' A missing id is reported as error 20501, not as an empty result.
             If rs.eof Then                                                        '必须非空
-                m_err.SetError(20501, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))
+                m_err.SetError(kCesErrDmBaseLineNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))
                 GetOne = False
                 Exit Function
             End If
@@ -177,7 +177,7 @@ Public Class DmBaseLine
         Catch oEx As COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20500, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnGetOne, ex.Message)
         End Try
         GetOne = False
     End Function
@@ -389,7 +389,7 @@ Public Class DmBaseLine
         Catch oEx As COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20506, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnGetAllDocs, ex.Message)
         End Try
         Return Nothing
     End Function
@@ -433,7 +433,7 @@ Public Class DmBaseLine
                 rs = m_oDba.SelectTable("ES_DMBASELINE", "BASELINE_NAME,REPOSITORY_ID", params)
                 If Not m_err.CheckExecIsOk(m_oDba) Then Delete = False : Exit Function
                 If rs.eof Then
-                    m_err.SetError(20501, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))        '记录不存在
+                    m_err.SetError(kCesErrDmBaseLineNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1001"), baseLineId))        '记录不存在
                     Delete = False
                     Exit Function
                 End If
@@ -461,7 +461,7 @@ Public Class DmBaseLine
         Catch oEx As COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20504, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnDelete, ex.Message)
         Finally
             ma_sBaseLineName = ownName
             ma_iRepositoryId = ownRepositoryId
@@ -525,7 +525,7 @@ Public Class DmBaseLine
             If rs.rowCount = 0 Then
                 CheckNameIsUnique = True
             Else
-                m_err.SetError(20502, _
+                m_err.SetError(kCesErrDmBaseLineNameExists, _
                 m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), baseLineName), ToString())
                 CheckNameIsUnique = False
             End If
@@ -578,7 +578,7 @@ Public Class DmBaseLine
         Catch oEx As COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20507, ex.Message)
+            m_err.SetError(kCesErrDmBaseLineFnDownLoad, ex.Message)
         End Try
         Return False
     End Function

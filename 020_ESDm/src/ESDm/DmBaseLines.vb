@@ -84,7 +84,7 @@ Public Class DmBaseLines
         Catch oEx As COMException
             m_err.SetError(oEx)
         Catch ex As Exception
-            m_err.SetError(20508, ex.Message)
+            m_err.SetError(kCesErrDmBaseLinesFnGetAll, ex.Message)
         End Try
         Return False
     End Function

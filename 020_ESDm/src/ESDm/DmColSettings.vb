@@ -118,7 +118,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Call m_err.SetError(ex)
             Catch ex As Exception
-                Call m_err.SetError(20509, ex.Message)
+                Call m_err.SetError(kCesErrDmColSettingsFnGetAll, ex.Message)
             End Try
             Return False
         End Function
@@ -163,7 +163,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Call m_err.SetError(ex)
             Catch ex As Exception
-                Call m_err.SetError(20510, ex.Message)
+                Call m_err.SetError(kCesErrDmColSettingsFnSave, ex.Message)
             End Try
             Return False
         End Function
@@ -202,7 +202,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Call m_err.SetError(ex)
             Catch ex As Exception
-                Call m_err.SetError(20511, ex.Message)
+                Call m_err.SetError(kCesErrDmColSettingsFnDelete, ex.Message)
             End Try
             Return False
         End Function

@@ -674,7 +674,7 @@ Namespace ESDm
 
                 ' An unknown id sets 20401 and leaves the object's fields as they were.
                 If rs.eof Then
-                    m_err.SetError(20401, m_err.GetErrMsg(ResourceExternal.LoadResString("R1007"), docId))
+                    m_err.SetError(kCesErrDmDocNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1007"), docId))
                     Return False
                 End If
 
@@ -691,7 +691,7 @@ Namespace ESDm
                 m_err.SetError(ex)
                 Return False
             Catch ex As Exception
-                m_err.SetError(20402, ex.Message)
+                m_err.SetError(kCesErrDmDocFnGetOne, ex.Message)
                 Return False
             End Try
 
@@ -827,7 +827,7 @@ Namespace ESDm
 
                     ' Any other clash sets 20403 and returns False, as do query errors and
                     ' exceptions.
-                    Me.m_err.SetError(20403, m_err.GetErrMsg(ResourceExternal.LoadResString("R1008"), sCheckFilename), Me.ToString())
+                    Me.m_err.SetError(kCesErrDmDocNameExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1008"), sCheckFilename), Me.ToString())
                 End If
 
             Catch ex As System.Runtime.InteropServices.COMException
@@ -925,7 +925,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20405, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnAdd, ex.Message)
             End Try
 
             Return False
@@ -1015,7 +1015,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20406, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnDownLoad, ex.Message)
             End Try
 
             Return False
@@ -1092,7 +1092,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20407, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnCheckOut, ex.Message)
             End Try
 
             Return False
@@ -1128,7 +1128,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20412, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnCancelCheckOut, ex.Message)
             End Try
 
 
@@ -1271,7 +1271,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20408, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnCheckIn, ex.Message)
             End Try
 
 
@@ -1428,7 +1428,7 @@ Namespace ESDm
                 End If
 
                 If rs.eof Then
-                    Me.m_err.SetError(20401, m_err.GetErrMsg(ResourceExternal.LoadResString("R1007"), docId))
+                    Me.m_err.SetError(kCesErrDmDocNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1007"), docId))
                     Return False
                 End If
 
@@ -1452,7 +1452,7 @@ Namespace ESDm
                             errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1009"), m_sDocName)
                         End If
 
-                        Me.m_err.SetError(20418, errMsg)
+                        Me.m_err.SetError(kCesErrDmDocNotCheckedOut, errMsg)
 
                         Return False
                     End If
@@ -1463,7 +1463,7 @@ Namespace ESDm
                                 errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1010"), m_sDocName)
                             End If
 
-                            Me.m_err.SetError(20418, errMsg)
+                            Me.m_err.SetError(kCesErrDmDocNotCheckedOut, errMsg)
 
                             Return False
                         End If
@@ -1472,7 +1472,7 @@ Namespace ESDm
                             If String.IsNullOrEmpty(errMsg) Then
                                 errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1011"), checkOutByName)
                             End If
-                            Me.m_err.SetError(20419, errMsg)
+                            Me.m_err.SetError(kCesErrDmDocCheckedOutByNotValid, errMsg)
 
                             Return False
                         End If
@@ -1483,7 +1483,7 @@ Namespace ESDm
                             If String.IsNullOrEmpty(errMsg) Then
                                 errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1065", "文档 @ 不是同一台机器上的同一次签出，不能签入。"), docName)
                             End If
-                            Me.m_err.SetError(20422, errMsg)
+                            Me.m_err.SetError(kCesErrDmDocsCheckOut_kk, errMsg)
 
                             Return False
                         End If
@@ -1494,7 +1494,7 @@ Namespace ESDm
                             If String.IsNullOrEmpty(errMsg) Then
                                 errMsg = m_err.GetErrMsg(ResourceExternal.LoadResString("R1012"), checkOutByName)
                             End If
-                            Me.m_err.SetError(20417, errMsg)
+                            Me.m_err.SetError(kCesErrDmDocCheckedOut, errMsg)
 
                             Return False
                         End If
@@ -1506,7 +1506,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20409, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnCanCheckOutOrCancel, ex.Message)
             End Try
 
             Return False
@@ -1524,14 +1524,14 @@ Namespace ESDm
             '该doc为已签出状态
             If Me.m_nState <> CESENUM_DMDOC_STATE.kDmDocStateCheckedout Then
                 ' Uses the state and holder already in memory, without re-reading the table.
-                Me.m_err.SetError(20418, m_err.GetErrMsg(ResourceExternal.LoadResString("R1010"), m_sDocName))
+                Me.m_err.SetError(kCesErrDmDocNotCheckedOut, m_err.GetErrMsg(ResourceExternal.LoadResString("R1010"), m_sDocName))
 
                 Return False
             End If
 
             '只能是原签出人
             If m_nCheckoutById <> Me.m_oConnState.loginInfo.userId Then
-                Me.m_err.SetError(20419, m_err.GetErrMsg(ResourceExternal.LoadResString("R1011"), m_sCheckoutByName))
+                Me.m_err.SetError(kCesErrDmDocCheckedOutByNotValid, m_err.GetErrMsg(ResourceExternal.LoadResString("R1011"), m_sCheckoutByName))
                 Return False
             End If
 
@@ -1544,7 +1544,7 @@ Namespace ESDm
             ' An empty local path after loading means no local copy of this revision is recorded
             ' for this user.
             If String.IsNullOrEmpty(m_sLocalPath) Then
-                Me.m_err.SetError(20418, m_err.GetErrMsg(ResourceExternal.LoadResString("R1013"), m_sDocName))
+                Me.m_err.SetError(kCesErrDmDocNotCheckedOut, m_err.GetErrMsg(ResourceExternal.LoadResString("R1013"), m_sDocName))
                 Return False
             End If
 
@@ -1589,19 +1589,19 @@ Namespace ESDm
                 m_err.Reset()
 
                 If (String.IsNullOrEmpty(newDocName)) Then
-                    Me.m_err.SetError(20414, ResourceExternal.LoadResString("R1015"))
+                    Me.m_err.SetError(kCesErrDmDocNameIsEmpty, ResourceExternal.LoadResString("R1015"))
                     Return False
                 End If
 
                 If (String.IsNullOrEmpty(newFileName)) Then
-                    Me.m_err.SetError(20415, ResourceExternal.LoadResString("R1016"))
+                    Me.m_err.SetError(kCesErrDmDocFileNameIsEmpty, ResourceExternal.LoadResString("R1016"))
                     Return False
                 End If
 
                 ' A rename is refused only when both names are unchanged. Changing just one of
                 ' them is allowed.
                 If (newDocName = m_sDocName AndAlso newFileName = m_sFilenameUser) Then
-                    Me.m_err.SetError(20416, ResourceExternal.LoadResString("R1017"))
+                    Me.m_err.SetError(kCesErrDmDocNameNotChange, ResourceExternal.LoadResString("R1017"))
                     Return False
                 End If
 
@@ -1610,7 +1610,7 @@ Namespace ESDm
                 ' state receives the checkout holder's name for the message, not a state value. A
                 ' checked-out document cannot be renamed.
                 If (Not CanCheckOutOrCancel(m_nDocId, False, False, "", state)) Then
-                    Me.m_err.SetError(20417, m_err.GetErrMsg(ResourceExternal.LoadResString("R1018"), state))
+                    Me.m_err.SetError(kCesErrDmDocCheckedOut, m_err.GetErrMsg(ResourceExternal.LoadResString("R1018"), state))
                     Return False
                 End If
 
@@ -1660,7 +1660,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20413, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnRename, ex.Message)
             Finally
                 ' Cleanup runs only when a copy was actually made.
                 If (flagForDelCopyNewFile AndAlso Not String.IsNullOrEmpty(currentPhypath)) Then
@@ -1720,7 +1720,7 @@ Namespace ESDm
             Catch ex As System.Runtime.InteropServices.COMException
                 Me.m_err.SetError(ex)
             Catch ex As Exception
-                Me.m_err.SetError(20411, ex.Message)
+                Me.m_err.SetError(kCesErrDmDocFnDelete, ex.Message)
             End Try
 
             Return False
@@ -2196,7 +2196,7 @@ Namespace ESDm
                 End If
 
                 If rs.eof Then
-                    Me.m_err.SetError(20401, m_err.GetErrMsg("文档 @ 不存在。", docId))
+                    Me.m_err.SetError(kCesErrDmDocNotExists, m_err.GetErrMsg("文档 @ 不存在。", docId))
                     Return False
                 End If
                 repoServer = rs.fieldsText("SERVER", "")

@@ -167,7 +167,7 @@ Public Class DmDocs
             m_err.SetError(ex1)
 
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
 
         Finally
             '2011-08-26
@@ -276,7 +276,7 @@ Public Class DmDocs
             m_err.SetError(ex1)
 
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -451,7 +451,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -469,7 +469,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -487,7 +487,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -505,7 +505,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -520,7 +520,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -546,7 +546,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20421, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetDocLocalInfo, ex.Message)
         End Try
         Return False
     End Function
@@ -565,7 +565,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -587,7 +587,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -637,7 +637,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function
@@ -656,7 +656,7 @@ Public Class DmDocs
         Catch ex1 As System.Runtime.InteropServices.COMException
             m_err.SetError(ex1)
         Catch ex As System.Exception
-            m_err.SetError(20420, ex.Message)
+            m_err.SetError(kCesErrDmDocsFnGetAll, ex.Message)
         End Try
         Return False
     End Function

@@ -236,7 +236,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20001, e.Message)
+            m_err.SetError(kCesErrDmFolderFnSave, e.Message)
         End Try
         Return False
     End Function
@@ -256,7 +256,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20002, e.Message)
+            m_err.SetError(kCesErrDmFolderFnGetOne, e.Message)
         End Try
         Return False
     End Function
@@ -291,7 +291,7 @@ Public Class DmFolder
                 Return False
             End If
             If hasCheckedOut Then
-                m_err.SetError(20004, ResourceExternal.LoadResString("R1032")) '存在检出文件，不能删除文件夹
+                m_err.SetError(kCesErrDmFolderDeleteHasCheckedOut, ResourceExternal.LoadResString("R1032")) '存在检出文件，不能删除文件夹
                 Return False
             End If
             ' The document list must be read before the folder rows are deleted, because it is
@@ -355,7 +355,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20003, e.Message)
+            m_err.SetError(kCesErrDmFolderFnDelete, e.Message)
         End Try
         Return False
     End Function
@@ -382,7 +382,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20012, e.Message)
+            m_err.SetError(kCesErrDmFolderFnHasCheckedOutDoc, e.Message)
         End Try
         Return False
     End Function
@@ -403,7 +403,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20013, e.Message)
+            m_err.SetError(kCesErrDmFolderFnNewRoot, e.Message)
         End Try
         Return False
     End Function
@@ -484,7 +484,7 @@ Public Class DmFolder
             ' False is returned both for a duplicate and for a failed query. The error code tells
             ' the two apart.
             If (rs.rowCount > 0) Then '名字重复
-                m_err.SetError(20005, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), fname), ToString())
+                m_err.SetError(kCesErrDmFolderNameExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1006"), fname), ToString())
                 Return False
             Else
                 Return True
@@ -493,7 +493,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20006, e.Message)
+            m_err.SetError(kCesErrDmFolderFnCheckNameIsUnique, e.Message)
         End Try
         Return False
     End Function
@@ -530,7 +530,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20007, e.Message)
+            m_err.SetError(kCesErrDmFolderFnGetAuthOnDesign, e.Message)
         End Try
         Return False
     End Function
@@ -556,7 +556,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20008, e.Message)
+            m_err.SetError(kCesErrDmFolderFnGetUseAuth, e.Message)
         End Try
         Return False
     End Function
@@ -577,7 +577,7 @@ Public Class DmFolder
         Catch ex As COMException
             m_err.SetError(ex)
         Catch e As Exception
-            m_err.SetError(20009, e.Message)
+            m_err.SetError(kCesErrDmFolderFnSaveAuth, e.Message)
         End Try
         Return False
     End Function
@@ -598,7 +598,7 @@ Public Class DmFolder
             End If
             Return True
         Catch ex As Exception
-            m_err.SetError(20016, ex.Message)
+            m_err.SetError(kCesErrDmForlderCheckHasCheckOut, ex.Message)
         End Try
         Return False
     End Function
@@ -668,7 +668,7 @@ Public Class DmFolder
             End If
             ' Only the first matching row is loaded.
             If (rs.eof) Then
-                m_err.SetError(20011, sql)
+                m_err.SetError(kCesErrDmFolderNotExists, sql)
                 Return False
             End If
 
@@ -801,7 +801,7 @@ Public Class DmFolder
             Return False
         End If
         If Not dmUseAuth.canDelete Then
-            m_err.SetError(20010, m_err.GetErrMsg(ResourceExternal.LoadResString("R1035"), _folderName))
+            m_err.SetError(kCesErrDmFolderNoWriteAuth, m_err.GetErrMsg(ResourceExternal.LoadResString("R1035"), _folderName))
             Return False
         End If
         Return True

@@ -87,7 +87,7 @@ Public Class DmFolders
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20014, ex.Message)
+            m_err.SetError(kCesErrDmFoldersFnGetAll, ex.Message)
         End Try
 
         Return False
@@ -143,7 +143,7 @@ Public Class DmFolders
         Catch ex As COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20015, ex.Message)
+            m_err.SetError(kCesErrDmFoldersFnGetAllWithAuth, ex.Message)
         End Try
 
         Return False

@@ -332,7 +332,7 @@ Public Class DmRepository
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20101, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnSave, e.Message)
         Finally
         End Try
     End Function
@@ -370,7 +370,7 @@ Public Class DmRepository
 
             ' An unknown id is an error (20102), not an empty result.
             If rs.eof Then
-                m_err.SetError(20102, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), repoId))
+                m_err.SetError(kCesErrDmRepositoryGetOneNotExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1043"), repoId))
                 Exit Function
             End If
 
@@ -379,7 +379,7 @@ Public Class DmRepository
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20103, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnGetOne, e.Message)
         Finally
         End Try
     End Function
@@ -397,7 +397,7 @@ Public Class DmRepository
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20104, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnSaveManager, e.Message)
         Finally
         End Try
     End Function
@@ -415,7 +415,7 @@ Public Class DmRepository
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20105, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnGetManager, e.Message)
         Finally
         End Try
     End Function
@@ -486,7 +486,7 @@ Public Class DmRepository
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20106, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnDelete, e.Message)
         Finally
         End Try
         Return deleted
@@ -539,13 +539,13 @@ Public Class DmRepository
                 CheckPhypathIsValid = True
                 Exit Function
             Else
-                m_err.SetError(20108, m_err.GetErrMsg(ResourceExternal.LoadResString("R1044"), cphyPath), Me.ToString)
+                m_err.SetError(kCesErrDmRepositoryPhypathExists, m_err.GetErrMsg(ResourceExternal.LoadResString("R1044"), cphyPath), Me.ToString)
                 Exit Function
             End If
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20107, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnCheckPhypathIsValid, e.Message)
         Finally
         End Try
     End Function
@@ -582,7 +582,7 @@ Public Class DmRepository
         Catch e As COMException
             m_err.SetError(e)
         Catch e As Exception
-            m_err.SetError(20109, e.Message)
+            m_err.SetError(kCesErrDmRepositoryFnGetFilesInfo, e.Message)
         Finally
         End Try
     End Function
@@ -664,7 +664,7 @@ Public Class DmRepository
             ' For example, freeSpace 2,097,152 gives 2048, and the check passes only when
             ' dataSpace is at most 2048.
             If space / 1024 < dataSpace Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
                 Return False
             End If
 
@@ -720,7 +720,7 @@ Public Class DmRepository
 
             space = CLng(curDisk.GetAttribute("freeSpace"))
             If space / 1024 < dataSpace Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
                 Return False
             End If
 
@@ -772,7 +772,7 @@ Public Class DmRepository
 
             space = CLng(curDisk.GetAttribute("freeSpace"))
             If space / 1024 < dataSpace Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
                 Return False
             End If
 
@@ -824,7 +824,7 @@ Public Class DmRepository
 
             space = CLng(curDisk.GetAttribute("freeSpace"))
             If space / 1024 < dataSpace Then
-                m_err.SetError(20112, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
+                m_err.SetError(kCesErrDmRepositoryLessSpace, m_err.GetErrMsg(ResourceExternal.LoadResString("R1060"), Dir), Me.ToString)
                 Return False
             End If
 

@@ -46,7 +46,7 @@ Public Class DmRepositorys
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20110, ex.Message)
+            m_err.SetError(kCesErrDmRepositorysFnGetAll, ex.Message)
         End Try
 
         Return False
@@ -89,7 +89,7 @@ Public Class DmRepositorys
         Catch ex As System.Runtime.InteropServices.COMException
             m_err.SetError(ex)
         Catch ex As Exception
-            m_err.SetError(20111, ex.Message)
+            m_err.SetError(kCesErrDmRepositorysFnGetAllCanManage, ex.Message)
         End Try
 
         Return False

@@ -118,7 +118,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20201, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnConnect, e.Message, "")
         End Try
         Return False
     End Function
@@ -153,7 +153,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20202, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnMk, e.Message, "")
         End Try
         Return False
     End Function
@@ -185,7 +185,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20203, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnUploadFile, e.Message, "")
         End Try
         Return False
     End Function
@@ -217,7 +217,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20204, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnRenameFile, e.Message, "")
         End Try
         Return False
     End Function
@@ -253,7 +253,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20205, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnDownFile, e.Message, "")
         End Try
         Return False
     End Function
@@ -285,7 +285,7 @@ Public Class NfsWrapper
                 m_err.SetError(e, -1)
                 Return False
             Catch e As System.Exception
-                m_err.SetError(20205, e.Message, "")
+                m_err.SetError(kCesErrNfsWrapperFnDownFile, e.Message, "")
                 Return False
             End Try
             If Not m_nfs.Download(server, port, winUser, winUserPwd, phyPath, localFolder, localFileName, False, 0) Then
@@ -303,10 +303,10 @@ Public Class NfsWrapper
                             ' for example "8000,8001". With DataPort 0, only "8000" is shown.
                             tmpPort &= "," & m_nfs.DataPort
                         End If
-                        m_err.CheckExecIsOk(20209,
+                        m_err.CheckExecIsOk(kCesErrNfsWrapperServerPort,
                                             ResourceExternal.LoadResString("R0", "[" & server & "]上面的服务未启动或端口号[" & tmpPort & "]未开放。"), Me.ToString())
                     ElseIf m_nfs.ErrNumber = 10035 Then
-                        m_err.CheckExecIsOk(20210,
+                        m_err.CheckExecIsOk(kCesErrNfsWrapperDownLoad,
                                             ResourceExternal.LoadResString("R0", "文档或目录不存在。"), Me.ToString())
 
                     Else
@@ -319,7 +319,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20205, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnDownFile, e.Message, "")
         End Try
         Return False
     End Function
@@ -347,7 +347,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20206, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnCopyFileTo, e.Message, "")
         End Try
         Return False
     End Function
@@ -371,7 +371,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20207, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnDeleteFile, e.Message, "")
         End Try
         Return False
     End Function
@@ -397,7 +397,7 @@ Public Class NfsWrapper
         Catch e As System.Runtime.InteropServices.COMException
             m_err.SetError(e)
         Catch e As System.Exception
-            m_err.SetError(20208, e.Message, "")
+            m_err.SetError(kCesErrNfsWrapperFnRenameFolder, e.Message, "")
         End Try
         Return False
     End Function
