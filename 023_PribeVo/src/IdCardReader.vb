@@ -248,14 +248,14 @@ Public Class IdCardReader
                 End With
 
             Else
-                info.ErrNumber = -1
+                info.ErrNumber = ERR_NUMBER.API_ERR
                 info.ErrDesc = "解析错误，内容长度不符合要求"
                 Return False
             End If
 
             Return True
         Catch ex As Exception
-            info.ErrNumber = -1
+            info.ErrNumber = ERR_NUMBER.API_ERR
             ' The Throw for a missing wz.txt lands here, so ex.Message is empty and only the fixed
             ' text is informative.
             info.ErrDesc = "未能成功读取信息，请直接启动客户端，避免使用Excel登录客户端 " & ex.Message
@@ -290,7 +290,7 @@ Public Class IdCardReader
                     End Using
                     Return True
                 Else
-                    info.ErrNumber = -1
+                    info.ErrNumber = ERR_NUMBER.API_ERR
                     info.ErrDesc = "照片解析失败"
                     Return False
                 End If
@@ -298,7 +298,7 @@ Public Class IdCardReader
                 Throw New Exception
             End If
         Catch
-            info.ErrNumber = -1
+            info.ErrNumber = ERR_NUMBER.API_ERR
             info.ErrDesc = "未能成功读取信息，请直接启动客户端，避免使用Excel登录客户端"
             Return False
         End Try
@@ -336,7 +336,7 @@ Public Class IdCardReader
             ' auth
             Dim authStatus As Integer = ReaderApi.Authenticate()
             If authStatus <> 1 Then
-                info.ErrNumber = 1
+                info.ErrNumber = ERR_NUMBER.NO_ID_CARD
                 info.ErrDesc = CStr(authStatus) & " 未放卡或者卡片放置不不正确"
                 GoTo final
             End If
@@ -347,7 +347,7 @@ Public Class IdCardReader
             ' read
             Dim retstatus As Integer = ReaderApi.Read_Content(readType)
             If retstatus <> 1 Then
-                info.ErrNumber = 2
+                info.ErrNumber = ERR_NUMBER.GET_ID_CARD_INFO_ERR
                 info.ErrDesc = CStr(retstatus) & " 读卡出错"
                 GoTo final
             End If
@@ -362,7 +362,7 @@ Public Class IdCardReader
             End If
 
         Catch e As Exception
-            info.ErrNumber = -1
+            info.ErrNumber = ERR_NUMBER.API_ERR
             info.ErrDesc = e.Message
         End Try
 ' Every path runs through here. The port is closed after each read, so InitComm must be called
