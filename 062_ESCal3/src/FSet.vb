@@ -446,10 +446,8 @@ Partial Public Class FSet
         Return DateDiff("yyyy", dts, dte) + (DateTime.Compare(dte, DateSerial(Year(dte), Month(dts), Day(dts))) < 0)
     End Function
     Private Function getYEARFRAC(ByVal dts As Date) As Integer
-        Dim retVal As Integer
         Dim dte As Date = Date.Today
-        retVal = DateDiff("yyyy", dts, dte) + (DateTime.Compare(dte, DateSerial(Year(dte), Month(dts), Day(dts))) < 0)
-        Return retVal
+        Return DateDiff("yyyy", dts, dte) + (DateTime.Compare(dte, DateSerial(Year(dte), Month(dts), Day(dts))) < 0)
     End Function
     ''' <summary>
     ''' 格式化数字
