@@ -566,7 +566,6 @@ namespace ESCalCln10
         /// </summary>
         private string Tmp_GetFldRng()
         {
-            string ret = "";
             XmlElement names = m_oXml.CreateElement("names");
             XmlElement nameNd;
             int r1 = 0, c1 = 0, r2 = 0, c2 = 0;
@@ -588,8 +587,7 @@ namespace ESCalCln10
                     names.AppendChild(nameNd);
                 }
             }
-            ret = names.OuterXml;
-            return ret;
+            return names.OuterXml;
         }
         private bool GetRCFromRefers(IName name, ref int r1, ref int c1, ref int r2, ref int c2)
         {
