@@ -53,7 +53,7 @@ namespace ESCalCln10
                 case CellType.Blank:
                     // bt == 1 maps a blank cell to "0" for numeric callers; any other bt value
                     // gives "".
-                    if( bt == 1 )
+                    if( bt == (int)Public.CESEnum_BaseType.esBaseTypeNum )
                         sRtn = "0";
                     else
                         sRtn = "";

@@ -848,7 +848,7 @@ namespace ESCalCln10
                 switch (col)
                 {
                     // 列表头
-                    case 1:
+                    case (int)Public.CESEnum_HmType.esRowHead:
                         int c2_2 = Int32.Parse(fld.GetAttribute("c1"));
                         cellV _v;
                         // Keys use sheet row numbers directly. Data x values must therefore
@@ -865,7 +865,7 @@ namespace ESCalCln10
                             }
                         }
                         break;
-                    case 2:
+                    case (int)Public.CESEnum_HmType.esColHead:
                         int row2 = Int32.Parse(fld.GetAttribute("r1"));
                         cellV _v2;
                         // Keys use sheet column numbers directly. Data y values must therefore be
@@ -929,7 +929,7 @@ namespace ESCalCln10
                     }
                     // In a cross table, a hm 1 field is merged down its rows and any other field
                     // is merged across its columns.
-                    MergeCell(sh, r1, c1, r2, c2, hm == 1 ? Public.CESEnum_TabStyle.byRow : Public.CESEnum_TabStyle.byCol,
+                    MergeCell(sh, r1, c1, r2, c2, hm == (int)Public.CESEnum_HmType.esRowHead ? Public.CESEnum_TabStyle.byRow : Public.CESEnum_TabStyle.byCol,
                       mergeFldId != 0, r3, c3, r4, c4);
                 }
             }

@@ -199,12 +199,12 @@ namespace ESCalCln10
             nC2 = int.Parse(tsTNode.GetAttribute("c2"));
             style = int.Parse(tsTNode.GetAttribute("s"));
 
-            if (style == 2)
+            if (style == (int)Public.CESEnum_TabStyle.byRow)
             {//横向
                 // Example: table rows 5 to 9 give 5 records.
                 nRowCount = nR2 - nR1 + 1;
             }
-            else if (style == 3)
+            else if (style == (int)Public.CESEnum_TabStyle.byCol)
             {//纵向
                 nRowCount = nC2 - nC1 + 1;
             }
@@ -231,11 +231,11 @@ namespace ESCalCln10
                     nC1 = int.Parse(tsFldNd.GetAttribute("c2"));
                     nullok = int.Parse(tsFldNd.GetAttribute("nn"));
 
-                    if (style == 2)
+                    if (style == (int)Public.CESEnum_TabStyle.byRow)
                     {//横向
                         tmpValue = GtCellValue(workSheet, r + (int)n - 1, c - 1, int.Parse(tsFldNd.GetAttribute("bt")));
                     }
-                    else if (style == 3)
+                    else if (style == (int)Public.CESEnum_TabStyle.byCol)
                     {//纵向
                         tmpValue = GtCellValue(workSheet, r - 1, c + (int)n - 1, int.Parse(tsFldNd.GetAttribute("bt")));
                     }

@@ -41,8 +41,7 @@ namespace ESCalCln10.Public
     public enum CESEnum_TabStyle
     {
         /// <summary>
-        /// Values 1 to 4 are stored in the layout's "s" attribute. SaveByXl also compares them
-        /// directly as 2 (byRow) and 3 (byCol), so renumbering would break that code.
+        /// Values 1 to 4 are stored in the layout's "s" attribute, so renumbering would break stored layouts.
         /// </summary>
         unknown = 0,
         /// <summary>
