@@ -2301,7 +2301,7 @@ using System.IO;
             // Example: docId 15, revision 3 and "a.txt" give "15_3_a.txt". For CAX type 2, the
             // name first goes through Pubfunc.ProFileNameNoVer.
             return docId.ToString() + "_" + revision.ToString()
-              + "_" + (caxDocType == 2 ? Pubfunc.ProFileNameNoVer(filenameUser) : filenameUser);
+              + "_" + (caxDocType == (int)CESEnum_CaxDocType.CaxTypeProe ? Pubfunc.ProFileNameNoVer(filenameUser) : filenameUser);
         }
 
         /// <summary>
