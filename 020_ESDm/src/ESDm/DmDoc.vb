@@ -2388,7 +2388,7 @@ Namespace ESDm
                 ' first, so one RC per RT_ID remains.
                 PPaSetWhere = New cESParams()
                 arg1 = arg1 + 1
-                PPaSetWhere.SetInt(arg1, "CAXFORM", 1)
+                PPaSetWhere.SetInt(arg1, "CAXFORM", CesEnumCaxForm.isCaxForm)
                 arg1 = arg1 + 1
                 PPaSetWhere.SetInt(arg1, "DOC_ID", m_nDocId)
                 arg1 = arg1 + 1
@@ -2408,7 +2408,7 @@ Namespace ESDm
             arg1 = arg1 + 1
             PPaSet.SetInt(arg1, "DOC_ID", m_nDocId)
             arg1 = arg1 + 1
-            PPaSet.SetInt(arg1, "CAXFORM", 1)
+            PPaSet.SetInt(arg1, "CAXFORM", CesEnumCaxForm.isCaxForm)
             arg1 = arg1 + 1
             PPaSet.SetText(arg1, "RT_ID", rtId)
             Dim iRealRevision As Integer = 0
