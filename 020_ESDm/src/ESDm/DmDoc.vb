@@ -2122,7 +2122,7 @@ Namespace ESDm
 
             ' IIf evaluates both arms, so ProFileNameNoVer runs for every document. Its result is
             ' used only for caxdoctype 2.
-            Return docId.ToString() & "_" & revision.ToString() & "_" & CStr(IIf(m_nCaxdoctype = 2, PubFunc.ProFileNameNoVer(fileNameUser), fileNameUser))
+            Return docId.ToString() & "_" & revision.ToString() & "_" & CStr(IIf(m_nCaxdoctype = CaxDocTypeDm.ctdmProe, PubFunc.ProFileNameNoVer(fileNameUser), fileNameUser))
         End Function
 
         ''' <summary>
