@@ -2824,11 +2824,11 @@ L0:
             oData.iColor = CInt(xjbxx.GetAttribute("color"))
 
             Select Case oData.iFont
-                Case 2
+                Case CESEnum_FontTxtFont.Italic
                     oData.Font = New Font(Font, FontStyle.Italic)
-                Case 3
+                Case CESEnum_FontTxtFont.Bold
                     oData.Font = New Font(Font, FontStyle.Bold)
-                Case 4
+                Case CESEnum_FontTxtFont.BoldAndItalic
                     oData.Font = New Font(Font, FontStyle.Bold Or FontStyle.Italic)
             End Select
 
