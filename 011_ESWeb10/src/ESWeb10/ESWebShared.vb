@@ -36,16 +36,6 @@ Namespace ESWeb10.ESWeb10
         Public un As Integer
         Public AcctDay As Integer
         Public DftRtId As String
-
-        ''' <summary>The session's local database, under the name the form code uses for it.</summary>
-        Public Property OwIcKvnIVD As IDBAccessor
-            Get
-                Return localDba
-            End Get
-            Set(value As IDBAccessor)
-                localDba = value
-            End Set
-        End Property
     End Structure
 
     ''' <summary>

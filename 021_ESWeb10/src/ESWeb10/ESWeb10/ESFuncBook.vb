@@ -71,7 +71,7 @@ Public Class EsFuncBook
         Dim instFile As New CaseFile(sourceFileName,
                                                                           baseBook.BookProp.kk,
                                                                           opType, extraParas, Server, displayName)
-        instFile.SetLocalDba(Me.conn.OwIcKvnIVD)
+        instFile.SetLocalDba(Me.conn.localDba)
         instFile.SetResourceManager(Me.rm)
 
         Dim savedPath As String
@@ -160,7 +160,7 @@ Public Class EsFuncBook
     ''' </summary>
     Public Function NewCase(ByRef rcId As String, ByRef wiId As String, isReadOnly As Boolean, flag As String, Optional addRecent As Boolean = True, Optional hasTransData As Boolean = False) As DataRepCaseToMb
         m_err.Reset()
-        Dim wc As New WebBook(conn, conn.OwIcKvnIVD)
+        Dim wc As New WebBook(conn, conn.localDba)
         Dim rtId As String = mo_tmpl.RtId
         Dim bIsReadOnly As Boolean = isReadOnly
         Dim esm As New cESM
@@ -972,7 +972,7 @@ lblEnd:
         ' The book is stored before results are read, so session matches what is returned.
         EsWebCore.SaveBookToSession(session, Me.esb)
         If bOp Then
-            ops = localDB.getOpsHash(conn.OwIcKvnIVD, Me.esb.BookProp.kk)
+            ops = localDB.getOpsHash(conn.localDba, Me.esb.BookProp.kk)
         End If
         ' Full tables are returned when values were recalculated; otherwise only changed values
         ' are.
@@ -1086,7 +1086,7 @@ lblEnd:
         End Select
 
         If bOpRes Then
-            ops = localDB.getOpsHash(conn.OwIcKvnIVD, Me.esb.BookProp.kk)
+            ops = localDB.getOpsHash(conn.localDba, Me.esb.BookProp.kk)
         End If
 
         ' The book is stored before the reply is built.
@@ -1230,7 +1230,7 @@ lblEnd:
                 strTmp = System.AppDomain.CurrentDomain.BaseDirectory + UDA77emY7CBYbqpMbw.fRhgXJcOiCb0UJ93S1.cfI84dsoo5(68662) + conn.m_stateForEsCore3.loginInfo.sesId
                 nRuleId = ""
                 tpRootNode = Nothing
-                thisWbBook = New WebBook(conn, conn.OwIcKvnIVD)
+                thisWbBook = New WebBook(conn, conn.localDba)
                 thisWbBook.MakeTpRoot(tpRootNode, Me.esb.BookProp)
                 ' moTpRootOld is set to a freshly built tp root before CreateRcFile; saveWi does
                 ' the same.
@@ -1258,7 +1258,7 @@ lblEnd:
 
         ' ops is read from the local database only when some rule reported an operation.
         If bOp Then
-            ops = localDB.getOpsHash(conn.OwIcKvnIVD, Me.esb.BookProp.kk)
+            ops = localDB.getOpsHash(conn.localDba, Me.esb.BookProp.kk)
         End If
 
         '得到数据验证项，应用数据验证
@@ -1357,7 +1357,7 @@ lblEnd:
             End If
         End With
         fillDataTables(oRes.tables, mb, toBeConvert.Tables, toBeConvert.ArrV, toBeConvert.moFormat, "", 0)
-        ops = localDB.getOpsHash(conn.OwIcKvnIVD, kk)
+        ops = localDB.getOpsHash(conn.localDba, kk)
         oRes.ops = ops
         Return oRes
     End Function
@@ -1803,7 +1803,7 @@ lblEnd:
 
         rcFileErr = ""
         tpRoot = Nothing
-        wc = New WebBook(conn, conn.OwIcKvnIVD)
+        wc = New WebBook(conn, conn.localDba)
         wc.MakeTpRoot(tpRoot, bp)
         Me.esb.moTpRootOld = tpRoot
 

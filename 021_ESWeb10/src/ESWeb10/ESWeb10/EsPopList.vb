@@ -525,7 +525,7 @@ Partial Public Class EsPopList
 			End If
 		End If
 
-		localDB.RcXml2LocalDB(listRoot, m_thisBook.RtId, m_thisBook.kk, m_conn.OwIcKvnIVD, m_conn.localDBKey, False, False)
+		localDB.RcXml2LocalDB(listRoot, m_thisBook.RtId, m_thisBook.kk, m_conn.localDba, m_conn.localDBKey, False, False)
 	End Sub
 
 	Friend Function GetListData(ByRef totalRows As Integer, ByRef curPageNo As Integer, ByRef resultRecord As Object, ByRef totalPages As Integer,
