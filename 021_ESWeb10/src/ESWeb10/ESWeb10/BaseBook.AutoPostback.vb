@@ -11,11 +11,13 @@ Imports ESWeb10.ESWeb10.PubWeb
 Namespace ESWeb10.ESWeb10
 Partial Public Class BaseBook
 
+#If DUPLICATE_COPY Then ' the book's mhAutoPostbackCells (011's BaseBook.vb)
     ''' <summary>
     ''' Keys are cell ids that parseId splits into a 1-based sheet, a row and a column. Each value
     ''' is copied into that cell by SetAutoPostbackValues.
     ''' </summary>
-    Dim NAqSpXaGe1 As Dictionary(Of String, Integer)
+    Dim mhAutoPostbackCells As Dictionary(Of String, Integer)
+#End If
 
     Private Sub SetCellLocation(ByVal element As Xml.XmlElement, ByVal sheetIndex As Integer, ByVal row As Long, ByVal col As Long)
 
@@ -224,7 +226,7 @@ Partial Public Class BaseBook
         ' GetAutoPostbackCells rebuilds the dictionary. Values are written only if it found at
         ' least one cell.
         GetAutoPostbackCells()
-        If NAqSpXaGe1.Count > 0 Then
+        If mhAutoPostbackCells.Count > 0 Then
             SetAutoPostbackValues()
         End If
 
@@ -235,7 +237,7 @@ Partial Public Class BaseBook
 
         ' The dictionary is cleared first, so repeated calls do not keep cells from an earlier
         ' pass.
-        NAqSpXaGe1.Clear()
+        mhAutoPostbackCells.Clear()
         InitFormatRangeAutoPostback()
         FcTlouwUvN()
         gurlPDXj1N()
@@ -254,9 +256,9 @@ Partial Public Class BaseBook
         Dim cell As Hashtable
         Dim entry As Object
 
-        If NAqSpXaGe1.Count = 0 Then Exit Sub
+        If mhAutoPostbackCells.Count = 0 Then Exit Sub
 
-        enumerator = CType(NAqSpXaGe1.GetEnumerator, Collections.IEnumerator)
+        enumerator = CType(mhAutoPostbackCells.GetEnumerator, Collections.IEnumerator)
 
         Do While enumerator.MoveNext
 
