@@ -16,18 +16,18 @@ namespace ESSvr3 {
     private bool dj;
     private DateTime dh = DateTime.Now;
     private CESTypeConnState dk;
-    private cESSysSetting dl;
-    private long dn = -1;
-    private Dictionary<CESEnum_SysOpInterval, int> dm;
-    private string dq = "";
-    private int dp;
-    private TaskRunner ds = new TaskRunner();
-    private string dt = "";
-    private string du = "";
-    private SessionManager dr;
+    private cESSysSetting sysOption;
+    private long tickCount = -1;
+    private Dictionary<CESEnum_SysOpInterval, int> opIntervals;
+    private string logText = "";
+    private int sessionTimeOut;
+    private TaskRunner taskRunner = new TaskRunner();
+    private string wiMsg = "";
+    private string delSessions = "";
+    private SessionManager sessionManager;
     private CESError dv = new CESError();
     private IDBAccessor dw;
-    private string dx = "";
+    private string openedLocalDbs = "";
 
     public SchedulerService() {
     }
@@ -40,19 +40,19 @@ namespace ESSvr3 {
     }
 
     public string DelSessions {
-      get { return du; }
+      get { return delSessions; }
     }
     #region log
 
     public string Log {
-      get { return dq; }
+      get { return logText; }
     }
     #endregion
     /// <summary>
     /// 获取服务进程开启用户
     /// </summary>
     /// <returns></returns>
-    private static string dy() {
+    private static string GetServiceUser() {
       try {
         var psi = new ProcessStartInfo("whoami") {
           RedirectStandardOutput = true,
@@ -83,7 +83,7 @@ namespace ESSvr3 {
     }
 
     public string wiMsgToServer {
-      get { return dt; }
+      get { return wiMsg; }
     }
     #region cang
 
@@ -140,7 +140,7 @@ namespace ESSvr3 {
       }
     }
 
-    private static IDBAccessor ea(CESTypeConnState cs) {
+    private static IDBAccessor CreateDba(CESTypeConnState cs) {
       if (cs.assigned == 0) {
         return null;
       }
@@ -164,82 +164,82 @@ namespace ESSvr3 {
     public int RunPeriodicTasks() {
       int ret = 0;
       try {
-        en();
+        ResetRun();
         ed();
-        if (dl == null) {
-          ec(); // 读取超时值、Idle值
+        if (sysOption == null) {
+          LoadSysOptions(); // 读取超时值、Idle值
         }
 
         if (dv.HasError()) {
           return 0;
         }
 
-        dn++;
+        tickCount++;
         // 1.clear dead sessions
-        if (dp > 0 && dm[CESEnum_SysOpInterval.esoii_EvClrOutSession] > 0 && dn % dm[CESEnum_SysOpInterval.esoii_EvClrOutSession] == 0) {
-          ef("1.clear dead sessions.");
-          ret = eg(dp, ref du);
+        if (sessionTimeOut > 0 && opIntervals[CESEnum_SysOpInterval.esoii_EvClrOutSession] > 0 && tickCount % opIntervals[CESEnum_SysOpInterval.esoii_EvClrOutSession] == 0) {
+          AddLog("1.clear dead sessions.");
+          ret = ClearDeadSessions(sessionTimeOut, ref delSessions);
         }
 
         //2. lock timeout
-        if (dm[CESEnum_SysOpInterval.esoii_EvSetLockTime] > 0 && dn % dm[CESEnum_SysOpInterval.esoii_EvSetLockTime] == 0) {
-          ef("2.set lock.");
-          el();
-          if (!dr.SetLocks()) {
-            em(dr.ErrInfo);
+        if (opIntervals[CESEnum_SysOpInterval.esoii_EvSetLockTime] > 0 && tickCount % opIntervals[CESEnum_SysOpInterval.esoii_EvSetLockTime] == 0) {
+          AddLog("2.set lock.");
+          EnsureSessionManager();
+          if (!sessionManager.SetLocks()) {
+            SetError(sessionManager.ErrInfo);
           }
         }
 
         //3. auto_commit
-        if (dm[CESEnum_SysOpInterval.esoii_EvAutoSqlCmd] > 0 && dn % dm[CESEnum_SysOpInterval.esoii_EvAutoSqlCmd] == 0) {
-          ef("3.autocommit.");
-          el();
-          if (!dr.AutoCommit()) {
-            em(dr.ErrInfo);
-            string s = ResourceExternal.LoadResString(27303, "") + dr.ErrInfo.ErrDescription;
+        if (opIntervals[CESEnum_SysOpInterval.esoii_EvAutoSqlCmd] > 0 && tickCount % opIntervals[CESEnum_SysOpInterval.esoii_EvAutoSqlCmd] == 0) {
+          AddLog("3.autocommit.");
+          EnsureSessionManager();
+          if (!sessionManager.AutoCommit()) {
+            SetError(sessionManager.ErrInfo);
+            string s = ResourceExternal.LoadResString(27303, "") + sessionManager.ErrInfo.ErrDescription;
             DBHelper.LogSysAction(dw, dk, ResourceExternal.LoadResString(27304, ""), s);
             dw.CommitTrans();
           }
         }
 
         //6. 发送通知public公告
-        if (dk.loginInfo.feature > 0 && dm[CESEnum_SysOpInterval.esoii_MakeNoticeState] > 0 && dn % dm[CESEnum_SysOpInterval.esoii_MakeNoticeState] == 0) {
-          ef("4.maked notice.");
-          el();
-          if (!dr.SetNoticeState()) {
-            em(dr.ErrInfo);
+        if (dk.loginInfo.feature > 0 && opIntervals[CESEnum_SysOpInterval.esoii_MakeNoticeState] > 0 && tickCount % opIntervals[CESEnum_SysOpInterval.esoii_MakeNoticeState] == 0) {
+          AddLog("4.maked notice.");
+          EnsureSessionManager();
+          if (!sessionManager.SetNoticeState()) {
+            SetError(sessionManager.ErrInfo);
           }
         }
 
         //5.提醒邮件
-        if (dk.loginInfo.feature > 0 && dl.UseSmtp == true && dm[CESEnum_SysOpInterval.esoii_MakeReminderMail] > 0 && dn % dm[CESEnum_SysOpInterval.esoii_MakeReminderMail] == 0) {
-          ef("5.1. make reminder mails of workitems.");
-          ei();//提醒邮件
-          ef("5.2. sent mails.");
-          ej();//发送邮件
+        if (dk.loginInfo.feature > 0 && sysOption.UseSmtp == true && opIntervals[CESEnum_SysOpInterval.esoii_MakeReminderMail] > 0 && tickCount % opIntervals[CESEnum_SysOpInterval.esoii_MakeReminderMail] == 0) {
+          AddLog("5.1. make reminder mails of workitems.");
+          MakeReminderMails();//提醒邮件
+          AddLog("5.2. sent mails.");
+          SendWaitingMails();//发送邮件
         }
 
         // 通知委托
-        ek();
+        RevokeAgents();
 
         // 发送通知
-        el();
-        if (!dr.SendFWNotify()) {
-          em(dr.ErrInfo);
+        EnsureSessionManager();
+        if (!sessionManager.SendFWNotify()) {
+          SetError(sessionManager.ErrInfo);
         }
       } catch (Exception ex) {
-        em(-1, ex.Message);
+        SetError(-1, ex.Message);
       }
       return ret;
     }
 
-    private int eb(ref double pTime) {
+    private int WaitForFstSch(ref double pTime) {
       int ret = 0;
 
       // 无fstSch，等待
       while (true) { // 直到有fstSch或出错
         ret = GetFstSch(ref pTime, false);
-        if (ds.ErrNumber == 0) {
+        if (taskRunner.ErrNumber == 0) {
           break;
         } else {
           Thread.Sleep(1000 * 60);//1分钟
@@ -257,61 +257,61 @@ namespace ESSvr3 {
     public int GetFstSch(ref double pTime, bool clearError = true) {
       try {
         if (clearError) {
-          en();
+          ResetRun();
         }
         bool force = pTime == 0;
         int ret = 0;
         pTime = 0f;
 
         ed();
-        ds.Connect(dk);
-        ret = ds.LoadTask(force);
-        if (ds.ErrNumber != 0) {
-          em(ds.ErrInfo);
+        taskRunner.Connect(dk);
+        ret = taskRunner.LoadTask(force);
+        if (taskRunner.ErrNumber != 0) {
+          SetError(taskRunner.ErrInfo);
           return 0;
         }
         if (ret > 0) {
-          pTime = ds.PlanTimeOle;
+          pTime = taskRunner.PlanTimeOle;
         }
         return ret;
       } catch (System.Exception ex) {
-        em(-1, ex.Message);
+        SetError(-1, ex.Message);
       }
       return 0;
     }
 
     public void GetTimeOut() {
-      ec();
+      LoadSysOptions();
     }
 
     public Int32 ExecSche(ref double pTime, ref int hasAutoRmd) {
-      en();
+      ResetRun();
 
       if (dk.assigned == 0) {
         ed();
-        ds.Connect(dk);
+        taskRunner.Connect(dk);
       }
 
       try {
-        string bos = ds.DbName;
-        if (!string.IsNullOrEmpty(bos) && !Pubfunc.f_itemExists(bos, dx, ",")) {
+        string bos = taskRunner.DbName;
+        if (!string.IsNullOrEmpty(bos) && !Pubfunc.f_itemExists(bos, openedLocalDbs, ",")) {
           var dks = dk;
           dks.db = bos;
-          el();
-          dr.Connect(dks, "", dks.db); // 有可能跨dk打开
-          dr.OpenLocalDB();
-          dr.Connect(dk);
+          EnsureSessionManager();
+          sessionManager.Connect(dks, "", dks.db); // 有可能跨dk打开
+          sessionManager.OpenLocalDB();
+          sessionManager.Connect(dk);
 
-          Pubfunc.f_appItemToList(dks.db, ref dx);
+          Pubfunc.f_appItemToList(dks.db, ref openedLocalDbs);
         }
-        if (!ds.ExecuteTask(ref hasAutoRmd, ref dt)) {
-          em(ds.ErrInfo);
+        if (!taskRunner.ExecuteTask(ref hasAutoRmd, ref wiMsg)) {
+          SetError(taskRunner.ErrInfo);
         }
 
-        return eb(ref pTime);
+        return WaitForFstSch(ref pTime);
       } catch (System.Exception ex) {
         pTime = 0f;
-        em(-1, ex.Message);
+        SetError(-1, ex.Message);
       }
       return 0;
     }
@@ -324,11 +324,11 @@ namespace ESSvr3 {
     /// <returns></returns>
     public bool RefreshScheTimeOnStartSvr() {
       try {
-        en();
-        ef("Refresh the schedules list when starting service.");
+        ResetRun();
+        AddLog("Refresh the schedules list when starting service.");
 
         ed();
-        el();
+        EnsureSessionManager();
         List<string> al = new List<string>();
         al.Add("ESSystem");
         // 获取所有bos库
@@ -345,7 +345,7 @@ namespace ESSvr3 {
           foreach (var t in ts) {
             if (t.Enable) {
               if (!o.RefreshSche(t)) {
-                em(o.ErrInfo);
+                SetError(o.ErrInfo);
               }
             }
           }
@@ -353,22 +353,22 @@ namespace ESSvr3 {
 
         return !dv.HasError();
       } catch (Exception ex) {
-        em(-1, ex.Message);
+        SetError(-1, ex.Message);
         return false;
       }
     }
 
-    private void ec() {
+    private void LoadSysOptions() {
       var o = new ESSysSettingRepo();
       o.Connect(dk);
-      dm = o.GetSysOpInteval();
-      if (dm == null) {
+      opIntervals = o.GetSysOpInteval();
+      if (opIntervals == null) {
         dv.SetError(o.ErrInfo);
         return;
       }
 
-      dl = o.GetOption();
-      dp = dl.TimeOut;
+      sysOption = o.GetOption();
+      sessionTimeOut = sysOption.TimeOut;
     }
 
     private void ed() {
@@ -419,11 +419,11 @@ namespace ESSvr3 {
 
     #region cang es_int.sess
     // 日志
-    private void ef(string msg) {
-      dq += msg;
+    private void AddLog(string msg) {
+      logText += msg;
     }
 
-    private int eg(int timeOut, ref string sessId) {
+    private int ClearDeadSessions(int timeOut, ref string sessId) {
       if (timeOut < 0) {
         return 0;
       }
@@ -448,16 +448,16 @@ namespace ESSvr3 {
         }
 
         XmlElement ele = null;
-        if (!string.IsNullOrEmpty(dl.TimeOutExceptionUsers)) {
+        if (!string.IsNullOrEmpty(sysOption.TimeOutExceptionUsers)) {
           XmlDocument xd = new XmlDocument();
-          xd.LoadXml(dl.TimeOutExceptionUsers);
+          xd.LoadXml(sysOption.TimeOutExceptionUsers);
           ele = (XmlElement)xd.SelectSingleNode("root");
         }
 
         var errs = "";
         int errsCount = 0;
         while (!rs.eof) {
-          if (eh(ele, rs.get_fieldsInt("appId", -1), rs.get_fieldsInt("UserId"))) {
+          if (IsExceptedUser(ele, rs.get_fieldsInt("appId", -1), rs.get_fieldsInt("UserId"))) {
             rs.MoveNext();
             continue;
           }
@@ -497,7 +497,7 @@ namespace ESSvr3 {
         DBHelper.LogSysAction(dw, dk, ResourceExternal.LoadResString(27300, ""), lStr);
         dw.CommitTrans();
       } catch (Exception ex) {
-        em(-1, ex.Message);
+        SetError(-1, ex.Message);
       }
       return ret;
     }
@@ -509,7 +509,7 @@ namespace ESSvr3 {
     /// <param name="appId"></param>
     /// <param name="userId"></param>
     /// <returns></returns>
-    private bool eh(XmlElement xmlUsers, int appId, int userId) {
+    private bool IsExceptedUser(XmlElement xmlUsers, int appId, int userId) {
       if (xmlUsers == null) {
         return false;
       }
@@ -526,14 +526,14 @@ namespace ESSvr3 {
     /// 创建提醒邮件
     /// </summary>
     /// <returns></returns>
-    private void ei() {
-      el();
+    private void MakeReminderMails() {
+      EnsureSessionManager();
 
-      if (dl.UseSmtp != true) {
+      if (sysOption.UseSmtp != true) {
         return;
       }
-      if (!dr.MakeReminderMails()) {
-        em(dr.ErrInfo); // 写日志
+      if (!sessionManager.MakeReminderMails()) {
+        SetError(sessionManager.ErrInfo); // 写日志
       }
     }
 
@@ -541,11 +541,11 @@ namespace ESSvr3 {
     /// 将发件箱的邮件发送出去
     /// </summary>
     /// <returns></returns>
-    private void ej() {
+    private void SendWaitingMails() {
       var s = new ESMailQ();
       s.Connect(dk);
       if (!s.SendWaitingEmail()) {
-        em(s.ErrInfo); // 写日志
+        SetError(s.ErrInfo); // 写日志
       }
     }
 
@@ -553,33 +553,33 @@ namespace ESSvr3 {
     /// 通知代办人去办理代办任务
     /// </summary>
     /// <returns></returns>
-    private void ek() {
-      el();
-      dr.RevokeAgent();
+    private void RevokeAgents() {
+      EnsureSessionManager();
+      sessionManager.RevokeAgent();
     }
     #endregion
     #region pubfunc
-    private void el() {
-      if (dr != null) {
+    private void EnsureSessionManager() {
+      if (sessionManager != null) {
         return;
       }
-      dr = new SessionManager();
-      dr.Connect(dk);
+      sessionManager = new SessionManager();
+      sessionManager.Connect(dk);
     }
 
-    private void em(CESError em) {
-      dv.SetError(em.ErrNumber, dv.ErrDescription + em.ErrDescription);
+    private void SetError(CESError err) {
+      dv.SetError(err.ErrNumber, dv.ErrDescription + err.ErrDescription);
     }
 
-    private void em(int em, string em2) {
-      dv.SetError(em, dv.ErrDescription + em2);
+    private void SetError(int errNumber, string errDescription) {
+      dv.SetError(errNumber, dv.ErrDescription + errDescription);
     }
 
-    private void en() {
+    private void ResetRun() {
       dv.Reset();
-      dq = "";
-      du = "";
-      dt = "";
+      logText = "";
+      delSessions = "";
+      wiMsg = "";
     }
     #endregion
   }
