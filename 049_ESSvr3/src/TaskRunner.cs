@@ -631,7 +631,7 @@ class TaskRunner: BaseDBOperator {
 		// The union is wrapped so that one ORDER BY PTime sorts system and application rows
 		// together. The first row is then the earliest pending task across all databases.
 		listSql = string.Format("select * from ({0}) t1 order by PTime", stringBuilder.ToString());
-		return iESRecordset = m_oDba.ExecQuery(listSql, pPara, null);
+		return m_oDba.ExecQuery(listSql, pPara, null);
 	}
 
 	private int ReadNextTask(DateTime fromTime, int excludeScheduleNo)
@@ -641,7 +641,6 @@ class TaskRunner: BaseDBOperator {
 			IESRecordset iESRecordset = QueryPendingTasks(fromTime, excludeScheduleNo);
 			if (!iESRecordset.eof)
 			{
-				TaskRunner runner = this;
 				TaskRunner.TaskRecord record = new TaskRunner.TaskRecord();
 				record.ScheduleNo = iESRecordset.get_fieldsInt("SchNo", 0);
 				record.TaskId = iESRecordset.get_fieldsInt("TaskId", 0);
@@ -649,7 +648,7 @@ class TaskRunner: BaseDBOperator {
 				record.PlanTime = iESRecordset.get_fieldsDate("PTime", default(DateTime));
 				record.DbName = iESRecordset.get_fieldsText("DB", "");
 				record.AppId = iESRecordset.get_fieldsInt("AppId", 0);
-				runner.currentTask = record;
+				currentTask = record;
 			}
 			else
 			{
