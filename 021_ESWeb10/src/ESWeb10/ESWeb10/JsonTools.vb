@@ -315,7 +315,7 @@ Partial Public Class JsonTools
 
         Dim sReturn As String
         Dim k As String, idx As Integer = 0, L As Integer = source.Length
-        Dim bl_LOOP As Boolean = False, num1 As Integer = 0, tag As Integer = 0, sLast As String = ""
+        Dim bl_LOOP As Boolean = False, depth As Integer = 0, tag As Integer = 0, sLast As String = ""
 
         ' Scan to the first comma at bracket depth zero that is outside a quoted string. A
         ' backslash skips the next character, so an escaped quote never ends a string.
@@ -329,13 +329,13 @@ Partial Public Class JsonTools
                     Case """"
                         tag = 1
                     Case "[", "{"
-                        num1 = num1 + 1
+                        depth = depth + 1
 
                     Case "]", "}"
-                        num1 = num1 - 1
+                        depth = depth - 1
 
                     Case ","
-                        If num1 = 0 Then
+                        If depth = 0 Then
                             bl_LOOP = True
                             idx = idx - 1
                         End If

@@ -1528,16 +1528,16 @@ Partial Public Class WebBook
         Dim tpara As String = myField.tpara
         Dim ttpra As String = ""
         If Not tpara Is Nothing Then
-            Dim str2() As String
+            Dim tparaFields() As String
             Dim i As String
             Dim myTpField As ES.Field
             Dim myESRtField As ESRtField
             Dim thisTable As ESRtTable
             Dim thisStd As ESRtFldStd
             Dim isStdnomatch As Boolean
-            str2 = tpara.Split(",")
+            tparaFields = tpara.Split(",")
 
-            For Each i In str2
+            For Each i In tparaFields
                 myTpField = New ES.Field(tpRoot, i)
                 If ttpra.Length > 0 Then
                     ttpra = ttpra & vbCrLf

@@ -181,7 +181,7 @@ Namespace ESWeb10.ESWeb10.inc
 		Public Function joinClnArrV(ByRef arrV As ArrayList, params As String, Optional paramsIsEncoded As Boolean = False, Optional httpServerUtility As HttpServerUtility = Nothing, Optional ByRef arrFill As ArrayList = Nothing,
 								  Optional getTxt As Boolean = False, Optional oBaseBook As BaseBook = Nothing) As ArrayList
 			Dim iRow, iSec, iCln As Integer
-			Dim enum0 As IEnumerator
+			Dim fillEnumerator As IEnumerator
 			Dim ht, hv As Hashtable
 			If params Is Nothing OrElse params.Length = 0 Then Return arrV
 			' If paramsIsEncoded is True but no HttpServerUtility is given, params are parsed
@@ -191,12 +191,12 @@ Namespace ESWeb10.ESWeb10.inc
 			End If
 			arrFill = JsonTools.JSONto(params)
 			If arrFill.Count = 0 Then Return arrV
-			enum0 = arrFill.GetEnumerator
+			fillEnumerator = arrFill.GetEnumerator
 			Dim txt As String = ""
 			' Edits are applied in order with no rollback. An index out of range throws after
 			' earlier edits have already changed arrV.
-			While enum0.MoveNext
-				hv = CType(enum0.Current, Hashtable)
+			While fillEnumerator.MoveNext
+				hv = CType(fillEnumerator.Current, Hashtable)
 				iRow = CInt(hv.Item("iRow"))
 				iSec = hv.Item("iSec")
 				iCln = hv.Item("iCln")
