@@ -186,7 +186,7 @@ nextfld:
         itemStr = "=,<>,>,>=,<,<=,between:" & mRm.GetString("S00287") & ",like:" & mRm.GetString("S00073") & _
                    ",is not null:" & mRm.GetString("S00285") & ",is null:" & mRm.GetString("S00286")
         ' Text fields (base type 2) default to "like"; all others default to "=".
-        String1 = CStr(IIf(FldBaseType = 2, "like", "="))
+        String1 = CStr(IIf(FldBaseType = CESEnum_BaseType.esBaseTypeString, "like", "="))
         CreateDropListBydef(tDropDown, itemStr, String1)
 
         td.Controls.Add(tDropDown)
@@ -212,7 +212,7 @@ nextfld:
         td.Controls.Add(txt)
         insertValidatorObj(td, 1, FldBaseType, TabName, fldName, txtfldId)
         '2.1
-        If FldBaseType = 3 Then 'datetime
+        If FldBaseType = CESEnum_BaseType.esBaseTypeDate Then 'datetime
             txt.Attributes.Add("onchange", "javascript:document.getElementById(""" & txtfldId & "_a" & """).value=" & _
                                "chkDateType(document.getElementById(""" & txtfldId & """).value)")
             Dim tImg As HtmlImage
@@ -248,7 +248,7 @@ nextfld:
         td.Controls.Add(txt)
         insertValidatorObj(td, 2, FldBaseType, TabName, fldName, txtfldId)
         '4.1
-        If FldBaseType = 3 Then 'datetime
+        If FldBaseType = CESEnum_BaseType.esBaseTypeDate Then 'datetime
             txt.Attributes.Add("onchange", "javascript:document.getElementById(""" & txtfldId & "_a" & """).value=" & _
                                "chkDateType(document.getElementById(""" & txtfldId & """).value)")
             Dim tImg As HtmlImage

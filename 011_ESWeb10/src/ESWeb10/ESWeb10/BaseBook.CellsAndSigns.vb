@@ -236,7 +236,7 @@ nextC1:
                         o2dStd = oRepo.GetOne(oFld2.StdId)
                         appendProp(oHash, "fld2dBarCodeType", o2dStd.CodeType)
                         For Each oFld In oFld2.m_oFldStdList
-                            If oFld.StdType = 8 Then '二维码
+                            If oFld.StdType = CESEnum_StdType.std2dBarcode Then '二维码
                                 If oFld.UseTypeOf2dBarcode = 2 Then '二维码填充
                                     appendProp(oHash, "bt", 22)
                                     appendProp(oHash, "barcodemia", oFld.BarcodeMia)

@@ -1098,7 +1098,7 @@ noishere:
             strTxt1 = Replace(strTxt1, "row()", """" & r & """")
             strTxt1 = Replace(strTxt1, "column()", """" & c & """")
             '条件格式中带日历的判断公式
-            If oPasNode.Count = 0 AndAlso (iRcBaseType = 3 And IsDate(strTxt1) And strTxt1.IndexOf("#") < 0) Then
+            If oPasNode.Count = 0 AndAlso (iRcBaseType = CESEnum_BaseType.esBaseTypeDate And IsDate(strTxt1) And strTxt1.IndexOf("#") < 0) Then
                 ' A criterion without parameters that is a bare date gets # delimiters so it is
                 ' evaluated as a date; text already containing # is left alone.
                 strTxt1 = "#" & strTxt1 & "#"
@@ -1564,7 +1564,7 @@ Implement_Style:
             strTxt1 = Replace(strTxt1, "row()", """" + r.ToString + """")
             strTxt1 = Replace(strTxt1, "column()", """" + c.ToString + """")
             '带日历的判断公式
-            If oPasNode.ChildNodes.Count = 0 AndAlso rcBaseType = 3 AndAlso IsDate(strTxt1) AndAlso strTxt1.IndexOf("#") < 0 Then
+            If oPasNode.ChildNodes.Count = 0 AndAlso rcBaseType = CESEnum_BaseType.esBaseTypeDate AndAlso IsDate(strTxt1) AndAlso strTxt1.IndexOf("#") < 0 Then
                 strTxt1 = "#" + strTxt1 + "#"
             End If
             strTxt1 = Trim(strTxt1)
