@@ -107,7 +107,7 @@ Namespace ESWeb10
             Dim b As Byte() = System.Convert.FromBase64String(strState)
             b = CompressByte(b)
             ClientScript.RegisterHiddenField("_SmallViewState", Convert.ToBase64String(b))
-            ScriptManager.RegisterHiddenField(CType(Me, Page), "_SmallViewState", Convert.ToBase64String(b))
+            ScriptManager.RegisterHiddenField(Me, "_SmallViewState", Convert.ToBase64String(b))
         End Sub
 
     End Class

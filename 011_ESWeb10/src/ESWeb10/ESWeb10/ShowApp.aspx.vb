@@ -229,8 +229,8 @@ Public Class ShowApp
         ' The whole top window is navigated, not just this frame, so every frame reloads under the
         ' new database.
         sReLogin = "window.top.location.href='../main/frameset.aspx'"
-        ESVbPub.AfterLoginOnUI(thisConn, True, CType(Me, Page), MyBase.Page.Server.MapPath("~") & "\chart\")
-        errWindow.innerScript(CType(Me, Page), sReLogin, "JavaScript", "showMsgClientScript", False, 0)
+        ESVbPub.AfterLoginOnUI(thisConn, True, Me, MyBase.Page.Server.MapPath("~") & "\chart\")
+        errWindow.innerScript(Me, sReLogin, "JavaScript", "showMsgClientScript", False, 0)
         SaveCookie(sUid, db)
     End Sub
     ''' <summary>
