@@ -114,8 +114,8 @@ Public Class ESWebBook
             If (validNotNull) Then
                 Dim reports As New ArrayList
                 Dim bR As Boolean
-                Dim int As Integer
-                If Not oBook.ValidNotNull_(bR, int, reports) Then
+                Dim sheetNo As Integer
+                If Not oBook.ValidNotNull_(bR, sheetNo, reports) Then
                     Throw New Exception(oBook.ErrDescription)
                 End If
                 If Not bR Then
