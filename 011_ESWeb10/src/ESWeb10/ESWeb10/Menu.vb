@@ -14,7 +14,7 @@ Public Class Menu
     ''' </summary>
     Sub ShowTree(ByRef myPage As Page, ByVal arrMenu As Array, ByVal startnum As Short)
 
-        Dim temp12345 As New StringBuilder()
+        Dim menuHtml As New StringBuilder()
         Dim strLeftGifExpand As String = "../images/plus.gif"
         Dim lastOne As String = ""
         ' Holds the previous group title. Because it starts empty, a first item with an empty
@@ -25,7 +25,7 @@ Public Class Menu
         Dim intCnt As Integer
 
         intCnt = startnum - 1
-        With temp12345
+        With menuHtml
             .Append("<table width=100% height=100% border=0 cellpadding=0 cellspacing=0 id='left' >")
             .Append("<tr>")
             .Append("<td valign=top>")
@@ -83,7 +83,7 @@ Public Class Menu
         ' The three-argument overload adds no script tags, so the markup is emitted as it stands
         ' near the end of the form. A second call with the same type and key on one page is
         ' ignored.
-        myPage.ClientScript.RegisterStartupScript(Me.GetType(), "aaa", temp12345.ToString())
+        myPage.ClientScript.RegisterStartupScript(Me.GetType(), "aaa", menuHtml.ToString())
 
     End Sub
 
