@@ -117,8 +117,7 @@ Namespace ESWeb10
 
         Protected Function ToJson(obj As Object) As String
             Dim jsSealizer As New System.Web.Script.Serialization.JavaScriptSerializer()
-            Dim str As String = jsSealizer.Serialize(obj)
-            Return str
+            Return jsSealizer.Serialize(obj)
         End Function
 
         Protected Sub Json(obj As Object)

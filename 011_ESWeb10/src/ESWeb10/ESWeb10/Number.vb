@@ -281,8 +281,7 @@ End Class
 Public Class AppSettings
     Public Shared Function SupportLoginWithFp() As Boolean
         ' A missing setting or "0" means off. Any other value means on.
-        Dim rtn As Boolean = WebPubFunc.GetSettings("SupportLoginWithFp", "0") <> "0"
-        Return rtn
+        Return WebPubFunc.GetSettings("SupportLoginWithFp", "0") <> "0"
     End Function
 End Class
 End Namespace

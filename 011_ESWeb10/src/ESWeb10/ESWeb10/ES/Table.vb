@@ -17,8 +17,7 @@ Namespace ESWeb10.ESWeb10.ES
         End Sub
         ReadOnly Property tableCategory() As Short
             Get
-                Dim shCate As Short = CShort(moTableNode.GetAttribute("s"))
-                Return shCate
+                Return CShort(moTableNode.GetAttribute("s"))
             End Get
         End Property
     End Class
