@@ -116,11 +116,11 @@ class TaskRunner: BaseDBOperator {
                     else
                     {
                         ESAFPlanRepo eSAFPlanRepo = new ESAFPlanRepo();
-                        ((BOSet)eSAFPlanRepo).Connect(m_oConnState, currentTask.DbName, "");
+                        eSAFPlanRepo.Connect(m_oConnState, currentTask.DbName, "");
                         ESAFPlan oPlan = eSAFPlanRepo.GetOnePlan(currentTask.TaskId);
                         if (oPlan == null)
                         {
-                            message = $" GetOne error:({((ESBaseObj)eSAFPlanRepo).ErrNumber}){((ESBaseObj)eSAFPlanRepo).ErrDescription}";
+                            message = $" GetOne error:({eSAFPlanRepo.ErrNumber}){eSAFPlanRepo.ErrDescription}";
                             result = false;
                             m_err.SetError(message, CESEnum_ErrType.AG);
                         }
@@ -193,8 +193,8 @@ class TaskRunner: BaseDBOperator {
                                         {
                                             succeeded = false;
                                             result = false;
-                                            m_err.SetError(((ESBaseObj)sessionManager).ErrInfo);
-                                            message = $"{oPlan.Name}: error:({((ESBaseObj)sessionManager).ErrNumber}){((ESBaseObj)sessionManager).ErrDescription}";
+                                            m_err.SetError(sessionManager.ErrInfo);
+                                            message = $"{oPlan.Name}: error:({sessionManager.ErrNumber}){sessionManager.ErrDescription}";
                                         }
                                         else
                                         {
@@ -255,16 +255,16 @@ class TaskRunner: BaseDBOperator {
                             // affected is reset after the query call, so scheduled queries never
                             // report a row count to the caller.
                             affected = 0;
-                            creatorId = ((BOItem)cESQry).CreUid;
+                            creatorId = cESQry.CreUid;
                             if (!succeeded)
                             {
-                                message = $"{((cBO)cESQry).Name}: error:({((ESBaseObj)eSQryRepo).ErrNumber}){((ESBaseObj)eSQryRepo).ErrDescription}";
+                                message = $"{cESQry.Name}: error:({eSQryRepo.ErrNumber}){eSQryRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
                             else
                             {
-                                message = ((cBO)cESQry).Name + ": succeeded.";
+                                message = cESQry.Name + ": succeeded.";
                             }
                             nextTime = cESQry.Schedule.GetNextTime(nextTime);
                         }
@@ -282,15 +282,15 @@ class TaskRunner: BaseDBOperator {
                         creatorId = 1;
                         if (!succeeded)
                         {
-                            message = $"{((ESAutoTask)esdelTask).Name}: error:({((ESBaseObj)eSDelTaskRepo).ErrNumber}){((ESBaseObj)eSDelTaskRepo).ErrDescription}";
+                            message = $"{esdelTask.Name}: error:({eSDelTaskRepo.ErrNumber}){eSDelTaskRepo.ErrDescription}";
                             result = false;
                             m_err.SetError(message, CESEnum_ErrType.AG);
                         }
                         else
                         {
-                            message = ((ESAutoTask)esdelTask).Name + ": succeeded.";
+                            message = esdelTask.Name + ": succeeded.";
                         }
-                        nextTime = ((ESAutoTask)esdelTask).Schedule.GetNextTime(nextTime);
+                        nextTime = esdelTask.Schedule.GetNextTime(nextTime);
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.TMPSMARTREMIND)
                     {
@@ -310,12 +310,12 @@ class TaskRunner: BaseDBOperator {
                             cTmpRmdRepo.Connect(connState, "", "");
                             succeeded = cTmpRmdRepo.QrySchedule(currentTask.TaskId, ref affected, ref ctmpRmd);
                             affected = 0;
-                            creatorId = ((BOItem)ctmpRmd).CreUid;
+                            creatorId = ctmpRmd.CreUid;
                             if (!succeeded)
                             {
                                 // remindName is never assigned, so a failure message here starts
                                 // with an empty name.
-                                message = $"{remindName}: error:({((ESBaseObj)cTmpRmdRepo).ErrNumber}){((ESBaseObj)cTmpRmdRepo).ErrDescription}";
+                                message = $"{remindName}: error:({cTmpRmdRepo.ErrNumber}){cTmpRmdRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
@@ -323,7 +323,7 @@ class TaskRunner: BaseDBOperator {
                             {
                                 message = ctmpRmd.RmdName + ": succeeded.";
                             }
-                            nextTime = ((cESQry)ctmpRmd).Schedule.GetNextTime(nextTime);
+                            nextTime = ctmpRmd.Schedule.GetNextTime(nextTime);
                         }
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.AC || currentTask.TaskType == CESEnum_AutoTaskType.GC)
@@ -346,7 +346,7 @@ class TaskRunner: BaseDBOperator {
                             creatorId = 1;
                             if (!succeeded)
                             {
-                                message = $"{title}: error:({((ESBaseObj)eSSyncLdapRepo).ErrNumber}){((ESBaseObj)eSSyncLdapRepo).ErrDescription}";
+                                message = $"{title}: error:({eSSyncLdapRepo.ErrNumber}){eSSyncLdapRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
@@ -354,7 +354,7 @@ class TaskRunner: BaseDBOperator {
                             {
                                 message = title + ": succeeded.";
                             }
-                            nextTime = ((ESAutoTask)eSSyncLdap).Schedule.GetNextTime(nextTime);
+                            nextTime = eSSyncLdap.Schedule.GetNextTime(nextTime);
                         }
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.RS)
@@ -377,7 +377,7 @@ class TaskRunner: BaseDBOperator {
                             succeeded = eSResaveTaskRepo.GetResaveRcIds(currentTask.TaskId, ref esresaveTask, ref rcIds);
                             if (!succeeded)
                             {
-                                message = $"{title},{((ESAutoTask)esresaveTask).Name}: error:({((ESBaseObj)eSResaveTaskRepo).ErrNumber}){((ESBaseObj)eSResaveTaskRepo).ErrDescription}";
+                                message = $"{title},{esresaveTask.Name}: error:({eSResaveTaskRepo.ErrNumber}){eSResaveTaskRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
@@ -391,16 +391,16 @@ class TaskRunner: BaseDBOperator {
                                 succeeded = webBook.ReSave(currentTask.DbName, rcIds, 1, currentTask.AppId);
                                 if (succeeded)
                                 {
-                                    message = title + "," + ((ESAutoTask)esresaveTask).Name + ": succeeded.";
+                                    message = title + "," + esresaveTask.Name + ": succeeded.";
                                 }
                                 else
                                 {
-                                    message = $"{title},{((ESAutoTask)esresaveTask).Name}: error:({webBook.errNumber()}){webBook.errDesc()}";
+                                    message = $"{title},{esresaveTask.Name}: error:({webBook.errNumber()}){webBook.errDesc()}";
                                     result = false;
                                     m_err.SetError(message, CESEnum_ErrType.AG);
                                 }
                             }
-                            nextTime = ((ESAutoTask)esresaveTask).Schedule.GetNextTime(nextTime);
+                            nextTime = esresaveTask.Schedule.GetNextTime(nextTime);
                         }
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.IDT)
@@ -417,7 +417,7 @@ class TaskRunner: BaseDBOperator {
                             ESInitDataTask oOne = eSInitDataTaskRepo.GetOne(currentTask.TaskId);
                             if (oOne == null)
                             {
-                                message = $"{title} GetOne error:({((ESBaseObj)eSInitDataTaskRepo).ErrNumber}){((ESBaseObj)eSInitDataTaskRepo).ErrDescription}";
+                                message = $"{title} GetOne error:({eSInitDataTaskRepo.ErrNumber}){eSInitDataTaskRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
@@ -431,15 +431,15 @@ class TaskRunner: BaseDBOperator {
                                 succeeded = webBook.InitData(currentTask.DbName, 1, oOne.RtId, oOne.XmlData, currentTask.AppId, false);
                                 if (succeeded)
                                 {
-                                    message = title + "," + ((ESAutoTask)oOne).Name + ": succeeded.";
+                                    message = title + "," + oOne.Name + ": succeeded.";
                                 }
                                 else
                                 {
-                                    message = $"{title},{((ESAutoTask)oOne).Name}: error:({webBook.errNumber()}){webBook.errDesc()}";
+                                    message = $"{title},{oOne.Name}: error:({webBook.errNumber()}){webBook.errDesc()}";
                                     result = false;
                                     m_err.SetError(message, CESEnum_ErrType.AG);
                                 }
-                                nextTime = ((ESAutoTask)oOne).Schedule.GetNextTime(nextTime);
+                                nextTime = oOne.Schedule.GetNextTime(nextTime);
                             }
                         }
                     }
@@ -461,15 +461,15 @@ class TaskRunner: BaseDBOperator {
                             succeeded = eSRepairDataTaskRepo.Execute(currentTask.TaskId, ref esrepairDataTask);
                             if (succeeded)
                             {
-                                message = title + "," + ((ESAutoTask)esrepairDataTask).Name + ": succeeded.";
+                                message = title + "," + esrepairDataTask.Name + ": succeeded.";
                             }
                             else
                             {
-                                message = $"{title},{((ESAutoTask)esrepairDataTask).Name}: error:({((ESBaseObj)eSRepairDataTaskRepo).ErrNumber}){((ESBaseObj)eSRepairDataTaskRepo).ErrDescription}";
+                                message = $"{title},{esrepairDataTask.Name}: error:({eSRepairDataTaskRepo.ErrNumber}){eSRepairDataTaskRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
-                            nextTime = ((ESAutoTask)esrepairDataTask).Schedule.GetNextTime(nextTime);
+                            nextTime = esrepairDataTask.Schedule.GetNextTime(nextTime);
                         }
                     }
                     else if (currentTask.TaskType == CESEnum_AutoTaskType.LOGBK)
@@ -480,7 +480,7 @@ class TaskRunner: BaseDBOperator {
                         ESLogBKPlan logPlan = eSLogBKPlanRepo.GetOne(currentTask.TaskId);
                         if (logPlan == null)
                         {
-                            message = $" error:({((ESBaseObj)eSLogBKPlanRepo).ErrNumber}){((ESBaseObj)eSLogBKPlanRepo).ErrDescription}";
+                            message = $" error:({eSLogBKPlanRepo.ErrNumber}){eSLogBKPlanRepo.ErrDescription}";
                             result = false;
                             m_err.SetError(message, CESEnum_ErrType.AG);
                         }
@@ -490,7 +490,7 @@ class TaskRunner: BaseDBOperator {
                             succeeded = eSLogBKPlanRepo.Exec(logPlan);
                             if (!succeeded)
                             {
-                                message = $"{logPlan.TaskName}: error:({((ESBaseObj)eSLogBKPlanRepo).ErrNumber}){((ESBaseObj)eSLogBKPlanRepo).ErrDescription}";
+                                message = $"{logPlan.TaskName}: error:({eSLogBKPlanRepo.ErrNumber}){eSLogBKPlanRepo.ErrDescription}";
                                 result = false;
                                 m_err.SetError(message, CESEnum_ErrType.AG);
                             }
