@@ -94,21 +94,21 @@ Partial Public Class ImMsg
 
         ele = CType(docX.CreateElement("Es"), XmlElement)
         With ele
-            .SetAttribute("RcId", CStr(esRcId))
-            .SetAttribute("WiId", CStr(esWiId))
+            .SetAttribute("RcId", esRcId)
+            .SetAttribute("WiId", esWiId)
             ' The action code goes in the element text as a number, while ids go in attributes.
             .InnerText = CStr(esop)
             .SetAttribute("backWi", backWi)
-            .SetAttribute("stopSesIds", CStr(stopSesIds))
+            .SetAttribute("stopSesIds", stopSesIds)
         End With
         root.AppendChild(ele)
 
         ele = CType(docX.CreateElement("Subject"), XmlElement)
-        ele.InnerText = CStr(subject)
+        ele.InnerText = subject
         root.AppendChild(ele)
 
         ele = CType(docX.CreateElement("Body"), XmlElement)
-        ele.InnerText = CStr(body)
+        ele.InnerText = body
         root.AppendChild(ele)
 
         Return root.OuterXml

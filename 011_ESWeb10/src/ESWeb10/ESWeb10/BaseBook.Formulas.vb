@@ -227,7 +227,7 @@ Namespace ESWeb10.ESWeb10
                 ' matches, the cell is not queued, but its dependents are still gathered below.
                 fmNode = moFsRoot.SelectSingleNode("fm/rcs/rc[@sh='" & sheetIdx.ToString & "' and  @r1<=" & row.ToString & " and @r2>=" & row.ToString & " and @c1<=" & col.ToString & " and @c2>=" & col.ToString & "]")
                 If Not fmNode Is Nothing Then
-                    mhFormulaCells.Add(cellId, ESCalculator.getFormulaDeep(row, col, CType(fmNode, Xml.XmlElement)))
+                    mhFormulaCells.Add(cellId, ESCalculator.getFormulaDeep(row, col, fmNode))
                 End If
 
                 If bNeedGetAll Then
@@ -356,7 +356,7 @@ Namespace ESWeb10.ESWeb10
                         End If
                         ' Dictionary.Add throws on a duplicate key, which is why every Add in this
                         ' file is preceded by ContainsKey.
-                        mhFormulaCells.Add(strId, ESCalculator.getFormulaDeep(row, col, CType(node, Xml.XmlElement)))
+                        mhFormulaCells.Add(strId, ESCalculator.getFormulaDeep(row, col, node))
                         moCalculator.getNeedCalCellsByParam(iSheetNo, row, col, mhFormulaCells)
 
                     Next

@@ -1371,7 +1371,7 @@ returnPoint:
 
         For i = 0 To iMaxLen - 1
 
-            With e.Item.Cells(CInt(i))
+            With e.Item.Cells(i)
                 If .Controls.Count > 0 Then
                     If String.Compare(.Controls(0).GetType.Name, "linkbutton", True) = 0 Or _
                         String.Compare(.Controls(0).GetType.Name, "datagridlinkbutton", True) = 0 Then
@@ -1412,7 +1412,7 @@ returnPoint:
             iMaxLen = e.Item.Cells.Count
             For i = 0 To iMaxLen - 1
 
-                With e.Item.Cells(CInt(i))
+                With e.Item.Cells(i)
                     .Style.Add("font-size", thisstyle.thbgFontSize.ToString)
                     .Style.Add("color", thisstyle.thbgFontColor)
                     If .Controls.Count > 0 Then
@@ -1432,7 +1432,7 @@ returnPoint:
                 iMaxLen = e.Item.Cells.Count
                 For i = 0 To iMaxLen - 1
 
-                    With e.Item.Cells(CInt(i))
+                    With e.Item.Cells(i)
                         .Attributes.Remove("nowrap")
                         .Attributes.Add("nowrap", "nowrap")
                     End With
@@ -1445,17 +1445,17 @@ returnPoint:
             Dim iFixCol As Integer = If(sender Is dbGrid1, miFixCol, 0)
             For i = iFixCol To iMaxLen - 1
                 '如果字符串长度大于最大长度，则只显示最大长度
-                If e.Item.Cells(CInt(i)).Visible = True Then
-                    Dim s As String = e.Item.Cells(CInt(i)).Text.Trim
+                If e.Item.Cells(i).Visible = True Then
+                    Dim s As String = e.Item.Cells(i).Text.Trim
                     If s <> "" Then
                         '判断是否是日期,如果是，只显示日期
                         If IsDate(s) And e.Item.DataItem(CInt(i - iFixCol)).GetType.ToString.ToLower = "system.datetime" Then
                             ' A date at exactly midnight is shown without its time.
                             If Hour(s) = 0 And Minute(s) = 0 And Second(s) = 0 Then
-                                e.Item.Cells(CInt(i)).Text = CDate(s).ToShortDateString()
+                                e.Item.Cells(i).Text = CDate(s).ToShortDateString()
                             End If
                         ElseIf Len(s) > mIMaxLen And mIMaxLen > 0 Then
-                            e.Item.Cells(CInt(i)).Text = Left(s, mIMaxLen) & " ..."
+                            e.Item.Cells(i).Text = Left(s, mIMaxLen) & " ..."
                         End If
                     End If
                 End If
@@ -1463,7 +1463,7 @@ returnPoint:
 
             For i = 0 To iMaxLen - 1
                 If e.Item.ItemIndex > -1 AndAlso sender IsNot dbGrid1 Then
-                    With e.Item.Cells(CInt(i))
+                    With e.Item.Cells(i)
                         If m_arrLinkN(tabId & "-" & e.Item.ItemIndex & "-" & i + 1) Is Nothing = False Then '添加link链接
                             lnk = New HyperLink
                             lnk.Text = .Text
@@ -1498,7 +1498,7 @@ returnPoint:
                         Not pubfunc.f_itemExists(CStr(i - miFixCol), m_sHiddenCols, ",") Then
                         ' Measures visible cells in bytes of the system default encoding, so wide
                         ' characters count more. The largest row total per grid is kept.
-                        fLen = fLen + System.Text.Encoding.Default.GetByteCount(e.Item.Cells(CInt(i)).Text)
+                        fLen = fLen + System.Text.Encoding.Default.GetByteCount(e.Item.Cells(i).Text)
                     End If
                 Next
                 If fLen > m_hMaxCharCount(TryCast(sender, DataGrid).ID.ToLower) Then '存储比较大的那个grid的长度

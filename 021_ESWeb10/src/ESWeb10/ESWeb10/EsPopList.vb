@@ -495,7 +495,7 @@ Partial Public Class EsPopList
 									tmpFLNode.AppendChild(tmpFLFNode)
 									tmpFLFNode.SetAttribute(ESCONST.g_EO_XmlAtt_list_plural_Type, CStr(i + 1))
 								Else
-									tmpFLFNode = CType(tmpFLNode.ChildNodes(CInt(i)), Xml.XmlElement)
+									tmpFLFNode = CType(tmpFLNode.ChildNodes(i), Xml.XmlElement)
 								End If
 							End If
 
