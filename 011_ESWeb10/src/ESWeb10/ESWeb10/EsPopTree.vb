@@ -281,7 +281,7 @@ Namespace ESWeb10.ESWeb10
                 ' Fill style and max selection count are only read for multi-select with separate
                 ' fill. Otherwise they stay 0.
                 If m_bIsMultiSelect AndAlso m_iIsSeparateFill = 1 Then
-                    Me.getSpecAttForPopupTree(DirectCast(m_oTree, ESStdTree), m_iFillStyle, m_iMaxSelNum)
+                    Me.getSpecAttForPopupTree(m_oTree, m_iFillStyle, m_iMaxSelNum)
                 End If
 
                 If Not TreeData2Local(m_oTree, m_oT, m_oF, m_oTabs) Then Return False

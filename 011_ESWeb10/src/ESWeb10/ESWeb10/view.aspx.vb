@@ -773,7 +773,7 @@ Namespace ESWeb10.ESWeb10
             Dim oRepo As cRepCaseRepo
             oRepo = New cRepCaseRepo
             oRepo.Connect(thisConn.m_stateForEsCore3, "", "")
-            rsTmp = DirectCast(oRepo, cRepCaseRepo).GetCaseLinkByLinkNos(sql)
+            rsTmp = oRepo.GetCaseLinkByLinkNos(sql)
             If oRepo.ErrNumber <> 0 Then
                 Err.Raise(oRepo.ErrNumber, , oRepo.ErrDescription)
             End If
