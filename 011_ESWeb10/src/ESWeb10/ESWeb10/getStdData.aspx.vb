@@ -44,7 +44,7 @@ Public Class getStdData
             Dim iStdType As Integer = CInt(Request.Form("stdType"))
             ' Only standard type 3 is served. Any other type returns through Finally with the
             ' default error reply.
-            If Not iStdType = 3 Then
+            If Not iStdType = CESEnum_StdType.stdDropdown Then
                 Return
             End If
 
