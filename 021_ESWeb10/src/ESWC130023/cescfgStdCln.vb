@@ -391,9 +391,9 @@ Namespace ESWC130023
             ' Style 4 is resolved through the WStyle attribute: 0 gives 1, 1 gives Horizontal, and
             ' any other value gives Vertical.
             tabStyle = p.ParentNode.Attributes.GetNamedItem("Style").Value
-            If tabStyle = 4 Then
+            If tabStyle = CESEnum_TabStyle.cross Then
                 If p.GetAttribute("WStyle") = 0 Then
-                    tabStyle = 1
+                    tabStyle = CESEnum_TabStyle.simple
                 Else
                     tabStyle = IIf(p.GetAttribute("WStyle") = 1, CESEnum_TabStyle.Horizontal, CESEnum_TabStyle.Vertical)
                 End If
