@@ -458,7 +458,7 @@ Namespace ESWeb10.ESWeb10
                 ' For a matrix table, hm 0 gives style 1, hm 1 gives horizontal, and any other
                 ' value gives vertical.
                 If eF.GetAttribute("hm") = 0 Then
-                    fillStyle = 1
+                    fillStyle = CESEnum_TabStyle.simple
                 Else
                     fillStyle = IIf(eF.GetAttribute("hm") = 1, CESEnum_TabStyle.nv0sTypeHor, CESEnum_TabStyle.nv0sTypeVer)
                 End If

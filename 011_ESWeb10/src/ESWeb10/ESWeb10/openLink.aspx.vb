@@ -456,14 +456,14 @@ closeWin:
         fld = moTpRoot.SelectSingleNode("ts/t/f[@i=" & f.Id & "]")
         ' A field absent from the template yields VariantType.Empty instead of a cell value.
         If fld Is Nothing Then Return VariantType.Empty
-        If style = 1 Then
+        If style = CESEnum_TabStyle.simple Then
             r1 = fld.GetAttribute("r1")
             c1 = fld.GetAttribute("c1")
-        ElseIf style = 2 Then
+        ElseIf style = CESEnum_TabStyle.byRow Then
             c1 = fld.GetAttribute("c1")
-        ElseIf style = 3 Then
+        ElseIf style = CESEnum_TabStyle.byCol Then
             r1 = fld.GetAttribute("r1")
-        ElseIf style = 4 Then
+        ElseIf style = CESEnum_TabStyle.cross Then
             extro = fld.GetAttribute("hm")
             If extro = 1 Then
                 c1 = fld.GetAttribute("c1")
