@@ -153,8 +153,8 @@ namespace MiviBex.Web.Controllers
             {
                 m = new ES_SesLogModel();
                 m.AuthTokenExpire = DateTime.Now.AddHours(2);
-                ((CESType_Session)m).AppId = appId;
-                ((CESType_Session)m).UserId = -99;
+                m.AppId = appId;
+                m.UserId = -99;
                 m.IsShare = true;
                 var httpContext = GetHttpContext();
                 var filePath = httpContext.ServerMapPath("~/UpFiles/Temp/");
