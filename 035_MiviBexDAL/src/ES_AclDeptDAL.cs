@@ -59,7 +59,7 @@ namespace MiviBex.DAL
                 // Returns the number of rows deleted, and 0 when no row has that AuthId; a
                 // database error also returns 0 after logging, so the caller cannot tell the two
                 // apart.
-                return DBWrapper.DeleteModel(strSql, dbName, new { @AuthId = (int)authId });
+                return DBWrapper.DeleteModel(strSql, dbName, new { @AuthId = authId });
             }
             catch (Exception err)
             {
