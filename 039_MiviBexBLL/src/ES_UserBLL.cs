@@ -35,9 +35,8 @@ namespace MiviBex.BLL
             var users = ES_UserDAL.GetDAUserList(ES_ApplicationBLL.GetDBName());
             foreach (var item in users)
             {
-                // Roles are loaded one user at a time, so this makes one extra query per user. The
-                // cast assumes GetRoles returns a BOList<ESUserRole>.
-                item.Roles = (BOList<ESUserRole>)ES_UserDAL.GetRoles(ES_ApplicationBLL.GetDBName(), item.UserId);
+                // Roles are loaded one user at a time, so this makes one extra query per user.
+                item.Roles = ES_UserDAL.GetRoles(ES_ApplicationBLL.GetDBName(), item.UserId);
             }
             // Duplicate users from the list query are removed by UserId, and the first of each is
             // kept.
