@@ -110,8 +110,7 @@ namespace MiviBex.Common
 			System.Text.ASCIIEncoding aSCIIEncoding = new System.Text.ASCIIEncoding();
 			int num = 0;
 			byte[] bytes = aSCIIEncoding.GetBytes(inputString);
-			byte[] array = bytes;
-			foreach (byte b in array)
+			foreach (byte b in bytes)
 			{
 				if (b == 63)
 				{
