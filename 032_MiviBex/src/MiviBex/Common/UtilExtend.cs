@@ -107,21 +107,21 @@ namespace MiviBex.Common
 		/// </summary>
 		public static int StrLength(string inputString)
 		{
-			System.Text.ASCIIEncoding aSCIIEncoding = new System.Text.ASCIIEncoding();
-			int num = 0;
-			byte[] bytes = aSCIIEncoding.GetBytes(inputString);
+			System.Text.ASCIIEncoding ascii = new System.Text.ASCIIEncoding();
+			int tempLen = 0;
+			byte[] bytes = ascii.GetBytes(inputString);
 			foreach (byte b in bytes)
 			{
 				if (b == 63)
 				{
-					num += 2;
+					tempLen += 2;
 				}
 				else
 				{
-					num++;
+					tempLen++;
 				}
 			}
-			return num;
+			return tempLen;
 		}
 		/// <summary>
 		/// Returns an empty string if encryption or serialization throws. The error is logged, not
