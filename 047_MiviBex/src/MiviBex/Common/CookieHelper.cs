@@ -51,8 +51,7 @@ namespace MiviBex.Common
                 {
                     return string.Empty;
                 }
-                string cookieVal = HttpUtility.UrlDecode(cookie.Value);
-                return cookieVal;
+                return HttpUtility.UrlDecode(cookie.Value);
             }
             catch (Exception ex)
             {

@@ -39,9 +39,7 @@ namespace MiviBex.Common
 
 			// The result is in BigInteger's little-endian byte order, as PublicDecryption reads
 			// it.
-			byte[] re = m.ToByteArray();
-
-			return re;
+			return m.ToByteArray();
 		}
 
 		public static byte[] PublicDecryption(this RSACryptoServiceProvider rsa, byte[] cipherData)

@@ -49,8 +49,7 @@ namespace MiviBex.Common
         {
             // The range is inclusive at both ends. For example, Next(-100, 100) is Next(200) -
             // 100, which gives -100 to 100.
-            int result = Next(max - min) + min;
-            return result;
+            return Next(max - min) + min;
         }
 
         /// <summary>

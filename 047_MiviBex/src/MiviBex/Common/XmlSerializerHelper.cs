@@ -22,8 +22,7 @@ namespace MiviBex.Common
             using (var textWrite = new StringWriter())
             {
                 xs.Serialize(textWrite, obj);
-                var value = textWrite.ToString();
-                return value;
+                return textWrite.ToString();
             }
         }
         /// <summary>
