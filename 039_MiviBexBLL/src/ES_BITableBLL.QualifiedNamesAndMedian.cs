@@ -16,8 +16,7 @@ namespace MiviBex.BLL
         private static string GetQualifiedTableName(CESEnum_DBMSType dbmsType, string dbName, string tableName, string qualifier, string schemaName)
         {
             string result = "";
-            CESEnum_DBMSType dbType = dbmsType;
-            switch (dbType)
+            switch (dbmsType)
             {
                 case CESEnum_DBMSType.MSSQL:
                     {
