@@ -88,10 +88,10 @@ namespace MiviBex.Web.Controllers.Api
                 if (flag)
                 {
 
-                    string fileExtension = Path.GetFileName(fileName);
+                    string shortFileName = Path.GetFileName(fileName);
                     if (!string.IsNullOrWhiteSpace(fileName) && File.Exists(fileName))
                     {
-                        HttpWebRequest request = (HttpWebRequest)WebRequest.Create(base.Request.RequestUri.ToString().SafeSubString(0, pos) + "/UpFiles/" + fileExtension);
+                        HttpWebRequest request = (HttpWebRequest)WebRequest.Create(base.Request.RequestUri.ToString().SafeSubString(0, pos) + "/UpFiles/" + shortFileName);
 
                         //默认超时时间是100秒
                         request.Timeout = 60000;
@@ -112,12 +112,12 @@ namespace MiviBex.Web.Controllers.Api
 
                             if (GetHttpContext().Request.Browser.Browser != "Firefox")
                             {
-                                fileExtension = HttpUtility.UrlEncode(Encoding.UTF8.GetBytes(fileExtension)).Replace("+", " ");
+                                shortFileName = HttpUtility.UrlEncode(Encoding.UTF8.GetBytes(shortFileName)).Replace("+", " ");
                             }
 
                             res.Content.Headers.ContentDisposition = new ContentDispositionHeaderValue("attachment")
                             {
-                                FileName = Path.GetFileName(fileExtension)
+                                FileName = Path.GetFileName(shortFileName)
                             };
 
                             res.Headers.Add("pragma", "no-cache");
