@@ -41,7 +41,7 @@ namespace MiviBex.Web
             // Status 200 is deliberate, so callers read the failure from the JSON status field,
             // not from the HTTP code.
             HttpResponseMessage result = new HttpResponseMessage(HttpStatusCode.OK);
-            result.Content = new StringContent(JsonConvert.SerializeObject(new RetInfo { status = 500, msg = "Request fail" }));
+            result.Content = new StringContent(JsonConvert.SerializeObject(new RetInfo { status = (int)ErrCode.err_other, msg = "Request fail" }));
             context.Response = result;
 
             base.OnException(context);

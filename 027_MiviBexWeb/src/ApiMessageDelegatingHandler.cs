@@ -31,7 +31,7 @@ namespace MiviBex.Web
                     {
                         String requestInfo = request.Method + " " + request.RequestUri.GetLeftPart(UriPartial.Path);
                         LogHelper.Error("ApiMessageDelegate->request:" + requestInfo + ",error:" + error.FirstOrDefault());
-                        response.Content = new StringContent(JsonConvert.SerializeObject(new RetInfo { status = 500, msg = requestInfo + " error-" + error.FirstOrDefault() }));
+                        response.Content = new StringContent(JsonConvert.SerializeObject(new RetInfo { status = (int)ErrCode.err_other, msg = requestInfo + " error-" + error.FirstOrDefault() }));
                         return response;
                     }
 
