@@ -21,11 +21,10 @@ namespace MiviBex.BLL
             foreach (ES_DataSourceModel src in srcList)
             {
                 int dsId = src.DsId;
-                ES_DataSourceModel dstSrc = src;
                 List<ES_DataTableModel> tableList = ES_DataTableBLL.GetList(new ES_DataTableModel() { DsId = dsId});
                 foreach (ES_DataTableModel dstTable in tableList)
                 {
-                    string fullName = GetQualifiedTableName((CESEnum_DBMSType) dstSrc.DbmsType, dstSrc.LnkServerName, dstTable.RealName, dstTable.Schem, dstTable.Catalog);
+                    string fullName = GetQualifiedTableName((CESEnum_DBMSType) src.DbmsType, src.LnkServerName, dstTable.RealName, dstTable.Schem, dstTable.Catalog);
                     // Datasets built from a source table sit in class 2000000 + DsId, the same id
                     // GetZNode gives that data source's folder node. A DsId of 7 gives class
                     // 2000007. The DtId check keeps a table from matching a dataset of another
