@@ -15,8 +15,8 @@ namespace MiviBex.BLL
 			// 自动给CreTime赋值
 			model.CreTime = DateTime.Now;
 			// The new id is taken before the insert, so it is stored on the row and returned to
-			// the caller; the value 36 is passed as it stands.
-			model.ClassId = ES_SysIdDAL.GetSysId((CESEnum_SysId)36, 1, ES_ApplicationBLL.GetDBName());
+			// the caller.
+			model.ClassId = ES_SysIdDAL.GetSysId(CESEnum_SysId.SysIdTmpClass, 1, ES_ApplicationBLL.GetDBName());
 			ESTmpClassRepo repo = new ESTmpClassRepo();
 			repo.Connect(ES_SesLogBLL.GetByCache().Conn);
 			ESTmpClass item = model;
