@@ -24,10 +24,9 @@ namespace MiviBex.BLL
                 return new RetInfo(ErrCode.ERR_SUCCESS);
             }
             List<string> allowExts = new List<string> { ".jpg", ".png", ".gif", ".jpeg" };
-            var file2 = file;
             // The extension check is case-insensitive because the extension is lowercased first.
             // The check relies on the file name alone.
-            string ext = Path.GetExtension(file2.FileName).ToLower();
+            string ext = Path.GetExtension(file.FileName).ToLower();
             if (!allowExts.Contains(ext))
             {
                 LogHelper.Error("上传" + ext + "文件，允许上传" + ConvertHelper.ToArrayString(allowExts.ToArray()));
@@ -45,7 +44,7 @@ namespace MiviBex.BLL
                 Directory.CreateDirectory(ConfigHelper.GetValue("BIROOT") + @"\" + uploadDir + @"\" + component.ObjId);
             }
             string fullPath = ConfigHelper.GetValue("BIROOT") + "\\" + uploadDir + relapath;
-            file2.SaveAs(fullPath);
+            file.SaveAs(fullPath);
 
             if (component.StaticType == 4)
             {

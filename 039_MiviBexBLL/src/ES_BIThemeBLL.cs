@@ -117,10 +117,9 @@ namespace MiviBex.BLL
                                   {
                                       ".jpg", ".jpeg", ".png", ".gif"
                                   };
-            var postFile = file;
             // The extension is lowercased so that ".PNG" and ".png" both pass the check below; a
             // file name with no extension gives an empty suffix and is rejected.
-            var suffix = Path.GetExtension(postFile.FileName).ToLower();
+            var suffix = Path.GetExtension(file.FileName).ToLower();
             if (!suffixs.Contains(suffix))
             {
                 LogHelper.Error("上传的文件后缀为【" + suffix + "】，不合法。只支持【" + ConvertHelper.ToArrayString(suffixs.ToArray()) + "】类型的文件！");
@@ -144,7 +143,7 @@ namespace MiviBex.BLL
             var path = ConfigHelper.GetValue("CLNT_BI_URL") + "/" + relativePath;
             // The file is written before fileFormName is checked, so any other form name still
             // saves the file but sets no theme field.
-            postFile.SaveAs(path);
+            file.SaveAs(path);
 
             if (fileFormName == "preview")
             {
