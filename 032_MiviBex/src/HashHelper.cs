@@ -13,9 +13,8 @@ public static class HashHelper
     {
         var hash = new StringBuilder();
         MD5 md5provider = MD5.Create();
-        byte[] inputBytes = bytes;
 
-        var hashBytes = md5provider.ComputeHash(inputBytes);
+        var hashBytes = md5provider.ComputeHash(bytes);
         // Two lowercase hex digits per byte, so the result is always 32 characters.
         hashBytes.ToList().ForEach(b => hash.AppendFormat("{0:x2}", b));
         return hash.ToString();
