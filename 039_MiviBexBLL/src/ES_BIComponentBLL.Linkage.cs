@@ -154,11 +154,11 @@ namespace MiviBex.BLL
 						if (srcComponent.ChartType == 8)
 						{
 							string multiWhere = "";
-							foreach (string item2 in from v in (linkageParam.TFValue ?? "").Split(',')
+							foreach (string choice in from v in (linkageParam.TFValue ?? "").Split(',')
 								where !string.IsNullOrWhiteSpace(v)
 								select v)
 							{
-								string sqlItem = item2.Replace("'", "''");
+								string sqlItem = choice.Replace("'", "''");
 								multiWhere = ((!string.IsNullOrWhiteSpace(multiWhere)) ? (multiWhere + " or " + text + " = '" + sqlItem + "'") : ("(" + text + " = '" + sqlItem + "'"));
 							}
 							if (!specWhere.Contains("(" + multiWhere + ")"))
@@ -189,14 +189,14 @@ namespace MiviBex.BLL
 						CondWhere = condWhere
 					});
 				}
-				foreach (LinkageFilterModel item3 in list.Where((LinkageFilterModel d) => d.CondWhere.Count > 0))
+				foreach (LinkageFilterModel filter in list.Where((LinkageFilterModel d) => d.CondWhere.Count > 0))
 				{
-					string ruleSpec = ((item3.SpecWhere.Count <= 0) ? "" : item3.SpecWhere.Aggregate((string w, string nxt) => w + " and " + nxt));
-					string filterCond = item3.CondWhere.Aggregate((string d, string nxt) => d + "; " + nxt);
+					string ruleSpec = ((filter.SpecWhere.Count <= 0) ? "" : filter.SpecWhere.Aggregate((string w, string nxt) => w + " and " + nxt));
+					string filterCond = filter.CondWhere.Aggregate((string d, string nxt) => d + "; " + nxt);
 					component.LinkageFilter.Add(new ES_BIAnalyseFilterModel
 					{
-						CId = item3.SrcCId,
-						Title = item3.SrcCTitle,
+						CId = filter.SrcCId,
+						Title = filter.SrcCTitle,
 						FilterCond = filterCond,
 						RuleSpec = ruleSpec
 					});
