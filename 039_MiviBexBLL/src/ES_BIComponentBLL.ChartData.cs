@@ -327,7 +327,7 @@ namespace MiviBex.BLL
                         {
                             string whereSql = "SELECT * FROM " + dataTable.DtName + " WHERE " + tableWhereStr[dataTable.DtId];
                             string sql = ES_BITableBLL.ProcSystemVar(whereSql, user);
-                            DataTable dataTable2 = ES_BIComponentDAL.GetTable(component.Title + component.CId, sql, ES_ApplicationBLL.GetDBName(0), user, ref errMsg);
+                            DataTable records = ES_BIComponentDAL.GetTable(component.Title + component.CId, sql, ES_ApplicationBLL.GetDBName(0), user, ref errMsg);
                             //默认取第一个 准确来说 应该是最后一个 按照 英文模板
                             if (string.IsNullOrWhiteSpace(errMsg))
                             {
@@ -335,8 +335,8 @@ namespace MiviBex.BLL
                                 {
                                     result.Add(new ES_BITemplateModel()
                                     {
-                                        ExcelServerRCID = dataTable2.Rows.Count > 0 ? ConvertHelper.ToString(dataTable2.Rows[0]["_RecID"]) : "",
-                                        ExcelServerWIID = dataTable2.Rows.Count > 0 ? ConvertHelper.ToString(dataTable2.Rows[0]["_WorkITemID"]) : "",
+                                        ExcelServerRCID = records.Rows.Count > 0 ? ConvertHelper.ToString(records.Rows[0]["_RecID"]) : "",
+                                        ExcelServerWIID = records.Rows.Count > 0 ? ConvertHelper.ToString(records.Rows[0]["_WorkITemID"]) : "",
                                         ExcelServerRTID = tmp.RtId,
                                         Template = tmp
                                     });
