@@ -66,7 +66,7 @@ namespace MiviBex.Web.Controllers.Api
             var errInfo = ES_SesLogBLL.TestConnect((DBMSTypes)int.Parse(DBProduct), DBServer, DBPort, DBUser, DBUserPwd, DBDriver);
             if (!string.IsNullOrWhiteSpace(errInfo))
             {
-                return new RetInfo((ErrCode)101, errInfo).ToResMsg(); // 连接失败
+                return new RetInfo(ErrCode.ConnectServerFail, errInfo).ToResMsg(); // 连接失败
             }
             if (string.IsNullOrWhiteSpace(DBServer))
             {
