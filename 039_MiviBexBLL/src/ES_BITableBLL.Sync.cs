@@ -92,10 +92,10 @@ namespace MiviBex.BLL
                     if (bo.ObjType == 1)
                     {
                         //1.1 根据boid得到所有的datatable
-                        var dtList2 = ES_DataTableBLL.GetList(bo.ObjId);
+                        var boDtList = ES_DataTableBLL.GetList(bo.ObjId);
                         // An object with no data tables gets no report table and no continuation
                         // table in this branch.
-                        if (dtList2.Count != 0)
+                        if (boDtList.Count != 0)
                         {
                             var fldList = new List<ES_DataFieldModel>();
                             var tableId = 0;
@@ -103,7 +103,7 @@ namespace MiviBex.BLL
                             // so one name is never selected twice without an alias.
                             var dupFldDic = new Dictionary<string, int>();
                             //1.2==========================================================
-                            foreach (var dt in dtList2)
+                            foreach (var dt in boDtList)
                             {
                                 var fieldStr = ES_DataFieldBLL.GetFieldStr(dt);
                                 // Reset per data table. It is set to either the new or the
@@ -180,10 +180,10 @@ namespace MiviBex.BLL
                             }
 
                             //从标准化表的linkexpr中得到link字段
-                            var fieldStr2 = GetJoinExpr(dtList2);
+                            var joinExpr = GetJoinExpr(boDtList);
 
                             //1.4 将该对象的所有任务更新到字段表中
-                            biTable.DataView = dataView.TrimEnd(',', ' ') + " FROM " + fieldStr2;
+                            biTable.DataView = dataView.TrimEnd(',', ' ') + " FROM " + joinExpr;
                             // Saves the object's report table. The returned id keys its field
                             // rows.
                             tableId = ES_BITableBLL.Add(biTable);
@@ -214,7 +214,7 @@ namespace MiviBex.BLL
                                 biTable.TableName = biTable.TableName + "[" + LangHelper.GetString("remain_extend")/*"续表"*/;
                                 biTable.BuiltIn = 3;
                                 // The first data table name qualifies every task column.
-                                string dt = dtList2.FirstOrDefault().DtName;
+                                string dt = boDtList.FirstOrDefault().DtName;
 
                                 foreach (var tmptask in taskList)
                                 {
@@ -222,7 +222,7 @@ namespace MiviBex.BLL
                                     // this gives T.TID5='<formula>'.
                                     dataView = dataView + dt + ".TID" + tmptask.TId + "='" + GetFormulaByFlowId(tmptask) + "',";
                                 }
-                                biTable.DataView = dataView.TrimEnd(',') + " FROM " + fieldStr2;
+                                biTable.DataView = dataView.TrimEnd(',') + " FROM " + joinExpr;
                                 tableId = ES_BITableBLL.Add(biTable);
 
                                 for (int i = 0; i < fldList.Count; i++)
@@ -322,14 +322,14 @@ namespace MiviBex.BLL
                     if (bo.ObjType == 1)
                     {
                         //1.1 根据boid得到所有的datatable
-                        var dtList3 = ES_DataTableBLL.GetList(bo.ObjId);
-                        if (dtList3.Count != 0)
+                        var boDtList = ES_DataTableBLL.GetList(bo.ObjId);
+                        if (boDtList.Count != 0)
                         {
                             var tmpfldList = new List<ES_DataFieldModel>();
 
                             var dupFldDic = new Dictionary<string, int>();
                             //1.2==========================================================
-                            foreach (var dt in dtList3)
+                            foreach (var dt in boDtList)
                             {
                                 // Declared per data table and set only when a new entry is
                                 // created. Zero therefore means an existing entry, whose fields
@@ -435,10 +435,10 @@ namespace MiviBex.BLL
                                 dataView = dataView + fieldStr + ", ";
                             }
                             //从标准化表的linkexpr中得到link字段
-                            var fieldStr2 = GetJoinExpr(dtList3);
+                            var joinExpr = GetJoinExpr(boDtList);
 
                             //1.4 将该对象的所有任务更新到字段表中
-                            biTable.DataView = dataView.TrimEnd(',', ' ') + " FROM " + fieldStr2;
+                            biTable.DataView = dataView.TrimEnd(',', ' ') + " FROM " + joinExpr;
                             // Update instead of Add keeps the table id that existing field rows
                             // refer to.
                             Update(biTable);
@@ -477,7 +477,7 @@ namespace MiviBex.BLL
                             {
                                 // The first data table qualifies the task columns, as in the
                                 // create branch.
-                                string dt = dtList3.FirstOrDefault().DtName;
+                                string dt = boDtList.FirstOrDefault().DtName;
 
                                 foreach (var tmptask in taskList)
                                 {
@@ -487,12 +487,12 @@ namespace MiviBex.BLL
                                 // Looks for a stored continuation entry with this object id. If
                                 // none is found, one is created by changing biTable and adding it
                                 // as a new record.
-                                var biTable2 = tableList.FirstOrDefault(x => x.ObjId == biTable.ObjId && x.BuiltIn == 3);
+                                var continuationTable = tableList.FirstOrDefault(x => x.ObjId == biTable.ObjId && x.BuiltIn == 3);
 
                                 //根据boid得到biTable
-                                if (biTable2 == null)
+                                if (continuationTable == null)
                                 {
-                                    biTable.DataView = dataView.TrimEnd(',') + " FROM " + fieldStr2;
+                                    biTable.DataView = dataView.TrimEnd(',') + " FROM " + joinExpr;
                                     biTable.TableName = biTable.TableName + "[" + LangHelper.GetString("remain_extend")/*"续表"*/;
                                     biTable.BuiltIn = 3;
 
@@ -527,29 +527,29 @@ namespace MiviBex.BLL
                                 {
                                     // An existing continuation entry keeps its id. Only its select
                                     // text and field positions are refreshed.
-                                    biTable2.DataView = dataView.TrimEnd(',') + " FROM " + fieldStr2;
-                                    Update(biTable2);
+                                    continuationTable.DataView = dataView.TrimEnd(',') + " FROM " + joinExpr;
+                                    Update(continuationTable);
                                     for (int i = 0; i < tmpfldList.Count; i++)
                                     {
-                                        var tableFld2 = biTable2.FieldList.FirstOrDefault(
+                                        var continuationFld = continuationTable.FieldList.FirstOrDefault(
                                             x => x.TableFldCode == tmpfldList[i].TableFldCode);
 
-                                        if (tableFld2 == null)
+                                        if (continuationFld == null)
                                         {
                                             ES_BITableFieldBLL.Add(
                                         new ES_BITableFieldModel()
                                         {
                                             FldId = tmpfldList[i].FldId,
-                                            TableId = biTable2.TableId,
+                                            TableId = continuationTable.TableId,
                                             OrderNum = (i + 1)
                                         });
                                         }
                                         else
                                         {
-                                            tableFld2.OrderNum = (i + 1);
+                                            continuationFld.OrderNum = (i + 1);
 
                                             ES_BITableFieldBLL.Update(
-                                                tableFld2);
+                                                continuationFld);
                                         }
                                     }
 
@@ -558,16 +558,16 @@ namespace MiviBex.BLL
                                     {
                                         // Task columns are matched by task id against
                                         // TableFldCode, not by field code.
-                                        var tableFld2 = biTable2.FieldList.FirstOrDefault(
+                                        var continuationFld = continuationTable.FieldList.FirstOrDefault(
                                             x => x.TableFldCode == task.TId.ToString());
 
-                                        if (tableFld2 == null)
+                                        if (continuationFld == null)
                                         {
                                             ES_BITableFieldBLL.Add(
                                              new ES_BITableFieldModel()
                                              {
                                                  FldId = 0,
-                                                 TableId = biTable2.TableId,
+                                                 TableId = continuationTable.TableId,
                                                  OrderNum = tmpIndex++,
                                                  CalFormula = "'" + dt + ".TID" + task.TId + "='+CDbl(" + GetFormulaByFlowId(task) + ").ToString()",
                                                  Rename = GetFormulaByFlowId(task)
@@ -577,11 +577,11 @@ namespace MiviBex.BLL
                                         {
                                             // Order numbers for task columns continue after the
                                             // data fields whether the row is new or updated.
-                                            tableFld2.OrderNum = tmpIndex++;
-                                            tableFld2.Rename = GetFormulaByFlowId(task);
+                                            continuationFld.OrderNum = tmpIndex++;
+                                            continuationFld.Rename = GetFormulaByFlowId(task);
 
                                             ES_BITableFieldBLL.Update(
-                                                tableFld2);
+                                                continuationFld);
                                         }
                                     }
                                 }
