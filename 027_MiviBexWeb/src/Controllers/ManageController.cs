@@ -150,8 +150,8 @@ namespace MiviBex.Web.Controllers
                 if (tables.Count == 1)
                 {
                     //---------map one table begin-------
-                    var tab2 = rp.GetNativeTables(ds.DsName, ref dbType, ref msg);
-                    var ddt = tab2.Where(o => o.Name == tables[0]).FirstOrDefault();
+                    var nativeTables = rp.GetNativeTables(ds.DsName, ref dbType, ref msg);
+                    var ddt = nativeTables.Where(o => o.Name == tables[0]).FirstOrDefault();
                     // A posted name with no matching native table leaves List, DDTable and CanMap
                     // unset, and the single-table view still renders.
                     if (ddt != null)
@@ -179,7 +179,7 @@ namespace MiviBex.Web.Controllers
                 {
                     //---------map tables begin---------
                     var list = new List<TsRegModel>();
-                    var tab1 = ES_DataTableBLL.GetList(new ES_DataTableModel() { DsId = dsId });
+                    var regTables = ES_DataTableBLL.GetList(new ES_DataTableModel() { DsId = dsId });
                     ViewBag.HasView = false;
                     ViewBag.CanMap = true;
                     foreach (var ta in tables)
@@ -192,8 +192,8 @@ namespace MiviBex.Web.Controllers
                         });
                     }
                     
-                    var tab2 = rp.GetNativeTables(ds.DsName, ref dbType, ref msg);
-                    foreach (var ddt in tab2)
+                    var nativeTables = rp.GetNativeTables(ds.DsName, ref dbType, ref msg);
+                    foreach (var ddt in nativeTables)
                     {
                         // Only native tables whose name was posted are inspected; posted names not
                         // found natively still appear in the list, built from the posted names.
