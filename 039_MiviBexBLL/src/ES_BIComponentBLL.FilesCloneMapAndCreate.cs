@@ -111,9 +111,9 @@ namespace MiviBex.BLL
         public static List<object> GetEChartMapSeries(MiviBex.Model.ES_BIComponentModel component, DataTable table, List<MiviBex.Model.ES_BITableGeoMatchModel> geoMatchList, ref string loadMapName, List<MiviBex.Model.ES_BIGeoModel> geoList)
         {
             //分组字段
-            List<MiviBex.Model.ES_BIAnalyseFldModel> Axis1 = (component.Table == null) ? new List<MiviBex.Model.ES_BIAnalyseFldModel>() : component.AnalyseFldList.Where(b => b.Status == 1 && b.Axis == AxisType.METRICS_GROUP).ToList();
+            List<MiviBex.Model.ES_BIAnalyseFldModel> groupFlds = (component.Table == null) ? new List<MiviBex.Model.ES_BIAnalyseFldModel>() : component.AnalyseFldList.Where(b => b.Status == 1 && b.Axis == AxisType.METRICS_GROUP).ToList();
             //统计字段
-            List<MiviBex.Model.ES_BIAnalyseFldModel> Axis3 = (component.Table == null) ? new List<MiviBex.Model.ES_BIAnalyseFldModel>() : component.AnalyseFldList.Where(b => b.Status == 1 && b.Axis == AxisType.METRICS_STAT).ToList();
+            List<MiviBex.Model.ES_BIAnalyseFldModel> statFlds = (component.Table == null) ? new List<MiviBex.Model.ES_BIAnalyseFldModel>() : component.AnalyseFldList.Where(b => b.Status == 1 && b.Axis == AxisType.METRICS_STAT).ToList();
 
             List<object> series = new List<object>();
             #region "地图默认值"
@@ -122,20 +122,20 @@ namespace MiviBex.BLL
                 //地图map1下数据行政区匹配成功，设置属性geoCoord
                 bool geoCoord = true;
                 string provinceName = "";
-                if (Axis1.Count > 0 && Axis3.Count > 0 && table != null)
+                if (groupFlds.Count > 0 && statFlds.Count > 0 && table != null)
                 {
                     //从统计开始
-                    for (int i = Axis1.Count; i < table.Columns.Count; i++)
+                    for (int i = groupFlds.Count; i < table.Columns.Count; i++)
                     {
                         List<object> data = new List<object>();
-                        string index1 = table.Columns[i].ColumnName;
+                        string statColName = table.Columns[i].ColumnName;
                         foreach (DataRow dr in table.Rows)
                         {
                             // A null cell never matches directly. It is looked up under the key
                             // "(null)", so a match list entry with that value can still map it to
                             // a region.
                             MiviBex.Model.ES_BITableGeoMatchModel geoMatch = geoMatchList.FirstOrDefault(g => g.UserGeoName == (dr[0] == null ? "(null)" : dr[0].ToString()));
-                            data.Add(new { name = geoMatch == null ? dr[0] : geoMatch.GeoName, value = dr[index1] });
+                            data.Add(new { name = geoMatch == null ? dr[0] : geoMatch.GeoName, value = dr[statColName] });
                             //没匹配上地域
                             if (geoMatch == null)
                             {
@@ -162,10 +162,10 @@ namespace MiviBex.BLL
                                         geoCoord = false;
                                     }
                                     //输出 ["中国","北京",{name:'北京市',value:700}]
-                                    data.Add(new { name = arr[j], value = dr[index1] });
+                                    data.Add(new { name = arr[j], value = dr[statColName] });
                                 }
                                 //输出好地域
-                                data.Add(new { name = LangHelper.GetString("Chart_Area"), value = dr[index1], type = 0 });
+                                data.Add(new { name = LangHelper.GetString("Chart_Area"), value = dr[statColName], type = 0 });
                             }
                         }
                         // The column index i is also used to index AnalyseFldList. This assumes
