@@ -42,7 +42,7 @@ public class CESType_LoginRule : BOItem
     }
 
     //================================================================================
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
 
     }
@@ -192,7 +192,7 @@ public class ESGlobalSafe : BOItem
     }
 
     //================================================================================
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // The policy row is treated as already present, so saving this item updates it rather than
         // inserting a new row.

@@ -272,7 +272,7 @@ public class ESHome: BOItem
 
 
 
-  internal override void __n280381b4c8703632d91e387f()
+  internal override void RefreshByDB_()
   {
     ExistsInDB = true;
   }

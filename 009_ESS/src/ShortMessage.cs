@@ -27,7 +27,7 @@ public class CESType_Sm : BOItem
         State = CESEnum_SmState.smwait;
     }
 
-    internal override void __n280381b4c8703632d91e387f() { }
+    internal override void RefreshByDB_() { }
 
     public virtual void ToXml( ref XmlElement elem)
     {

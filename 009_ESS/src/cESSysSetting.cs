@@ -163,7 +163,7 @@ public class cESSysSetting : BOItem
     /// </summary>
     public bool ConsolidatedAccount { get; set; }
 
-    internal override void jIxQlWSKmu()
+    internal override void RefreshByDB_()
     {
     }
 }

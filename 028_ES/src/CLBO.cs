@@ -146,7 +146,7 @@ public abstract class cBOClass: BOItem
         set { m_cClassType = value; }
     }
     // 保存成功之后调用（级联更新主键）
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // Copying ClassId into ClassId_0 records the key now stored, so a later change of ClassId
         // can cascade from the old value, and IsNew turns false.

@@ -23,7 +23,7 @@ public class ESWebApiLogSetting : BOItem
         set { __SaveResponse = value; }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

@@ -450,7 +450,7 @@ public class DataGridStyle : BOItem
     /// Call this once the record's values come from the database. It fixes the current Id as the
     /// stored key and flags the record as existing in the database.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // OriginalId is a separate copy of Id taken at this moment. Later assignments to Id leave
         // it unchanged, so the two can differ until this method runs again.

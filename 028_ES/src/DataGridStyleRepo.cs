@@ -317,7 +317,7 @@ public class  DataGridStyleRepo:BOSet
                 ThrowError(MainTable.ErrInfo);
 
             //清除变化
-            style.__n280381b4c8703632d91e387f();
+            style.RefreshByDB_();
 
             return CommitTrans(ref TransactionSign);
         }
@@ -497,7 +497,7 @@ public class ESOuterLink : BOItem
     /// </summary>
     public string Path { set { this.Path_ = value; } get { return this.Path_; }}
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
 
     }

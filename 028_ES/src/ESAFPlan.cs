@@ -71,7 +71,7 @@ public class ESAFPlan : BOItem
     /// </summary>
     public bool TempSave;
 
-    internal override void __n280381b4c8703632d91e387f() 
+    internal override void RefreshByDB_() 
     {
         _Id_ = Id;
         ExistsInDB = true;
@@ -380,7 +380,7 @@ public class ESAFPlanRepo : ESAutoTaskRepo
                     ThrowError(ErrInfo);
                 // This copies Id into _Id_ and sets ExistsInDB, so a later Save of the same object
                 // takes the update path.
-                plan.__n280381b4c8703632d91e387f();
+                plan.RefreshByDB_();
             }
             else
             {

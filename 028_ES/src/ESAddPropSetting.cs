@@ -89,7 +89,7 @@ public class ESAddPropSetting : BOItem
     /// Stores the current Id, Name and InnerType in the _0 copies and marks the item as already
     /// saved in the database.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         Id_0 = Id;
         Name_0 = Name;

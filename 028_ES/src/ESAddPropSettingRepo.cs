@@ -335,7 +335,7 @@ public class ESAddPropSettingRepo : BOSet
                 return false;
             }
             // This call runs only after a successful commit and is skipped on every failure path.
-            x.__n280381b4c8703632d91e387f(); //新增完成后为旧信息赋值
+            x.RefreshByDB_(); //新增完成后为旧信息赋值
             return true;
         }
         catch (Exception e)

@@ -98,7 +98,7 @@ public class ESAiModelParam : BOItem
             _is_default = value;
         }
     }
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }
@@ -376,7 +376,7 @@ public class ESAiCozeParam : BOItem
             _pat = value;
         }
     }
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

@@ -56,7 +56,7 @@ public class ESAttchField : BOItem
     public int BindRtfId;
     public int LinkId;
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
     }

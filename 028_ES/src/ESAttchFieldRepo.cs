@@ -448,7 +448,7 @@ CESEnum_SysId.none, false, "", true, "", false, false, false, false);
             }
             if (CommitTrans(ref fromOut))
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 return true;
             }
             return false;

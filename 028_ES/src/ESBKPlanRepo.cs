@@ -374,7 +374,7 @@ public class ESBKPlanRepo : BOSet
         SetTaskValues(plan);
         SetAppValues(plan);
         if (!Add(true)) { ThrowError(ErrInfo); }
-        plan.__n280381b4c8703632d91e387f();
+        plan.RefreshByDB_();
 
         // write log
         ESLogItem logItem = new ESLogItem( ResourceExternal.Name(54511), ResourceExternal.ErrMsg(54513,plan.TaskName), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);

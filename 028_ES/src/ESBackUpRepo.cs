@@ -516,7 +516,7 @@ public class cESBKPlan:BOItem
     /// Records the loaded TaskId as the original key and marks the plan as already stored, so a
     /// changed TaskId can still be matched to its row.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
        origTaskId=TaskId;
        ExistsInDB=true;

@@ -21,7 +21,7 @@ public class cESBannerItem : BOItem {
     internal int BannerId__0 = 0;
     internal int BannerId__1 = 0;
 
-    internal override void __n280381b4c8703632d91e387f() {
+    internal override void RefreshByDB_() {
     }
 }
 
@@ -49,7 +49,7 @@ public class cESBanner : BOItem {
     public cESBannerItems Items = new cESBannerItems();
     public int StdId = 0; //选中的样本库（不保存）
     public CESEnum_DynamicLayout Layout;
-    internal override void __n280381b4c8703632d91e387f() {
+    internal override void RefreshByDB_() {
         // The banner id comes from BaseObj.ObjId after the save. BannerId_0 and every item's
         // BannerId__0 and BannerId__1 are then set to it, so the banner and its items agree on the
         // stored key.

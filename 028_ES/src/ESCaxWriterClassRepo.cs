@@ -191,7 +191,7 @@ public class ESCaxWriterClassRepo : BOSet, IErrInfo,
             {
                 // Runs only after the commit succeeds, so a failed save keeps the object's
                 // snapshot state as it was.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return ret;
         }

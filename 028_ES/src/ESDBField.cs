@@ -202,7 +202,7 @@ public class ESDBField : BOItem
         /// <summary>
         /// Resets the baselines after a save. IsPk_0 and the encrypt flags are not reset here.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             this.m_Id_0 = this.Id;
             this.m_Name_0 = this.Name;

@@ -223,7 +223,7 @@ public class ESDBFieldRepo : BOSet
             // Name_0 and IsVirtual_0 are kept. They are accepted only when this call owns the
             // transaction.
             if (!this.m_bInTransTriggerByOther) {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return true;
         }

@@ -229,7 +229,7 @@ public class ESDBIndexRepo : BOSet
                 idxs.IdxDeleted.Clear();
                 foreach (ESDBIndex x in idxs)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
             }
             return r;
@@ -303,7 +303,7 @@ public class ESDBIndexRepo : BOSet
             {
                 if (commit)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
             }
             return r;

@@ -393,7 +393,7 @@ public class ESDBTableRepo : cPurDtRepo
             bOk = this.CommitTrans(ref bStated);
             if (bOk)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return bOk;
         }

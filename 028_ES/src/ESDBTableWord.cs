@@ -100,7 +100,7 @@ public class ESDBFieldWord : BOItem
         internal set { isIdentity_0 = value; }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // Records the current values as the saved baseline and sets ExistsInDB, so the next Save
         // updates instead of inserting.
@@ -343,7 +343,7 @@ public class ESDBFieldWordRepo : BOSet
             }
             // The baseline is refreshed only after a successful commit, so a failed save leaves
             // Id_0, Name_0 and InnerType_0 at their last stored values.
-            x.__n280381b4c8703632d91e387f();
+            x.RefreshByDB_();
 
             return true;
         }
@@ -543,7 +543,7 @@ public class ESDBTableWord : BOItem
         set { acl = value; }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.ExistsInDB = true;
         Id_0 = Id;

@@ -638,7 +638,7 @@ public class ESDBTableWordRepo : BOSet
             {
                 // Runs only after a successful commit, so a failed save leaves the object's saved
                 // state untouched.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return bSuc;
         }

@@ -6,7 +6,7 @@ using System.Linq;
 /// </summary>
 public class ESDataDomain : BOItem
 {
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // Called after a successful save, so Name_0 holds the last saved name, and a rename shows
         // up as Name differing from Name_0.

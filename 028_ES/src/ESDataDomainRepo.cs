@@ -405,7 +405,7 @@ public class ESDataDomainRepo : BOSet
 
 			// The saved-state snapshot is taken only after a successful add or commit.
 			if (bb)
-				x.__n280381b4c8703632d91e387f();
+				x.RefreshByDB_();
 
 			return bb;
 		}

@@ -99,7 +99,7 @@ public class ESDept : BOItem
     /// <summary>
     /// Copies only No, Name and SuperId into their _0 fields and sets ExistsInDB to true.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         No_0 = No;
         Name_0 = Name;

@@ -52,7 +52,7 @@ public class ESDeptRepo : BOSet
         d.Mobile = MainTable.GetFldValue<string>("Mobile", i);
         d.Loc = MainTable.GetFldValue<string>("Loc", i);
         d.DeptId_0 = d.Id;
-        d.__n280381b4c8703632d91e387f();
+        d.RefreshByDB_();
         return d;
     }
 

@@ -408,7 +408,7 @@ public class ESLogBKPlanRepo : BOSet
             this.ThrowError(ErrInfo);
         }
         // Called only after a successful insert, with TaskId already set to the new system id.
-        value.__n280381b4c8703632d91e387f();
+        value.RefreshByDB_();
         ESLogItem logItem = new ESLogItem(ResourceExternal.Name(54520),
             ResourceExternal.ErrMsg(54521, value.TaskName), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
         mgrSySLog.Add(logItem);

@@ -24,7 +24,7 @@ public class ESLoginStats : BOItem {
         LogDate = DateTime.Now;
         SesNumber = 0;
     }
-    override internal void __n280381b4c8703632d91e387f() { }
+    override internal void RefreshByDB_() { }
 }
 
 public class ESLoginStatses : BOList<ESLoginStats> {

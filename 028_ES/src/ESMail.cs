@@ -16,7 +16,7 @@ public class CESType_mail : BOItem {
     public DateTime SendTime;
     public string SendResult = "";
     public string RcId = "";//工作流上下文ID
-    internal override void __n280381b4c8703632d91e387f() { }
+    internal override void RefreshByDB_() { }
 }
 /// <summary>
 /// Both date bounds start on the same fixed default, and state on mailAll, until a caller sets

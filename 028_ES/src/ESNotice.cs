@@ -18,7 +18,7 @@ public class ESNotice : BOItem
     /// <summary>
     /// Marks the item as loaded from the database and records the current Id in _id_.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
         _id_ = Id;

@@ -107,7 +107,7 @@ public class ESNoticeRepo : BOSet
             {
                 // Id_0 is synced only after the commit succeeds, so a failed save leaves the
                 // notice marked as unsaved.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 return true;
             }
             else
@@ -145,7 +145,7 @@ public class ESNoticeRepo : BOSet
             LogAction(41603, GetErrMsg(41604, x.Title), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "", "", "", false, "");
             if (CommitTrans(ref trans))
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 return true;
             }
             else

@@ -37,7 +37,7 @@ public class ESObj : BOItem
             _oldsId = value;
         }
     }
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ObjId_0 = ObjId;
         ExistsInDB = true;
@@ -188,7 +188,7 @@ public class ESBORepo : BOSet
             // before the caller commits.
             if (b.Value)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
 
             return b.Value;

@@ -895,7 +895,7 @@ public class ESQryRepo : cBORepo
             r=CommitTrans(ref b);
             if (r)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 LogAction(54013, x.Name, CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "", "", "", true, "");
 
                 // This block runs after CommitTrans, so if a KPI fails to save the method returns

@@ -542,7 +542,7 @@ public class ESRtField : BOItem
     /// this only after the field has been stored, because later change checks compare against these
     /// copies.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         Id_0 = Id;
         DBField.Name_0 = Name;

@@ -177,7 +177,7 @@ public class ESRtFieldWord : BOItem
     /// Snapshots the current Id, name, inner type and primary-key flag as the stored copies and
     /// marks the field as existing; Save calls this only after commit.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         Id_0 = Id;
         hll.Name_0 = Name; ;
@@ -642,7 +642,7 @@ public class ESRtFieldsWord : BOList<ESRtFieldWord>
                     // stored state while an outer transaction is still open.
                     if (blExistsInDB && !m_bInTransTriggerByOther )
                     {
-                        x.__n280381b4c8703632d91e387f();
+                        x.RefreshByDB_();
                     }
                     return blExistsInDB;
                 }

@@ -462,7 +462,7 @@ public class ESRtTableRepo : BOSet
             bool res = CommitTrans(ref inTrans);
             if(res)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 x.Created = createIt;
             }
             return res;
@@ -1090,7 +1090,7 @@ public class ESRtTableRepo : BOSet
 			bool res = CommitTrans(ref inTrans);
             if (res)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return res;
 		}
@@ -2113,7 +2113,7 @@ public class ESRtTableRepo : BOSet
 				res = UpdateFlds(ref x, false, null, !(tab0==null));
                 if (res)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
             }
 			if (!res)

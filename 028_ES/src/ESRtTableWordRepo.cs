@@ -387,7 +387,7 @@ public class ESRtTableWordRepo:BOSet
             bool flag2 = CommitTrans(ref flag);
             if (flag2)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return flag2;
         }

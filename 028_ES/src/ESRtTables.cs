@@ -230,7 +230,7 @@ public class ESRtTables : BOList<ESRtTable>
             if (rt.Name != rt.Name_0)
                 iNum++;
 
-            rt.__n280381b4c8703632d91e387f();
+            rt.RefreshByDB_();
         }
         if (iNum > 0)
         {

@@ -35,7 +35,7 @@ public class ESSheetProp : BOItem
         this.DisplayValue = "";
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

@@ -52,7 +52,7 @@ public class ESSignature : BOItem
     /// Runs for objects loaded from the database, so a later save updates the row rather than
     /// inserting it.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
     }

@@ -50,7 +50,7 @@ public class ESSignRcInfo : BOItem
         changed = false;
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
     }

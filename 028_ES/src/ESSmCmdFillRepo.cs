@@ -343,7 +343,7 @@ public class ESSmCmdFillRepo : BOSet
         if (ok)
         {
             // After a successful write the current keys become the stored ones for the next Save.
-            x.__n280381b4c8703632d91e387f();
+            x.RefreshByDB_();
         }
 
         return ok;

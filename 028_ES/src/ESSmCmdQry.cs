@@ -85,9 +85,9 @@ public class ESSmCmdQry : cBO
         internal set { mvarId_ = value; }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
-        base.__n280381b4c8703632d91e387f();
+        base.RefreshByDB_();
         // Copies the current Id into Id_0 each time base data is refreshed.
         Id_0 = Id;
     }

@@ -21,7 +21,7 @@ public class ESSmCmd_Fill : BOItem
     /// On load, copies CmdId and CmdName into IdOld and CmdName_0, so those keep the stored values
     /// after the public fields are edited.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
         IdOld = CmdId;

@@ -196,7 +196,7 @@ public class cESSmsSetting : BOItem
     /// Copies ModemName into OldModemName and marks the item as stored, so a later Save takes the
     /// update path.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.OldModemName = this.ModemName;
         this.ExistsInDB = true;
@@ -447,7 +447,7 @@ public class ESSmsSettingRepo : BOSet
             {
                 return false;
             }
-            smsSetting.__n280381b4c8703632d91e387f();
+            smsSetting.RefreshByDB_();
             // The log entry is written only after a successful commit, outside the transaction.
             ESLogItem item = new ESLogItem(ResourceExternal.Name(36607), ResourceExternal.Name(36607), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
             this.sysLogRepo.Add(item);

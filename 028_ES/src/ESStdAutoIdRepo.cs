@@ -389,7 +389,7 @@ public class ESStdAutoIdRepo : BOSet
             bool bRt = Add(true, "", true);
             if (bRt)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return bRt;
         }
@@ -413,7 +413,7 @@ public class ESStdAutoIdRepo : BOSet
             bool bRt = Update(true, "", false, "");
             if (bRt)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return bRt;
         }

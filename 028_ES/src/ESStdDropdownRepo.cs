@@ -272,7 +272,7 @@ public class ESStdDropdownRepo : BOSet
             bool brt = CommitTrans(ref inTrans);
             if (brt)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 LogAction((int)MsgNo.add_logFunc, GetErrMsg((int)MsgNo.add_logDesc, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
             }
             return brt;
@@ -323,7 +323,7 @@ public class ESStdDropdownRepo : BOSet
             bool brt = CommitTrans(ref inTrans);
             if (brt)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 LogAction((int)MsgNo.upd_logFunc, GetErrMsg((int)MsgNo.upd_logDesc, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
             }
             return brt;

@@ -110,7 +110,7 @@ public class ESSyncQueue : BOItem
     /// <summary>
     /// Marks the entry as stored by setting ExistsInDB.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.ExistsInDB = true;
     }

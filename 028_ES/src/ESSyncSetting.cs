@@ -119,7 +119,7 @@ public class ESSyncSetting : BOItem
         set { this.subServerNo = value; }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.ExistsInDB = true;
     }

@@ -356,7 +356,7 @@ public class ESSchedule : BOItem
 	/// <summary>
 	/// 注意：函数内不可访问DB中的类。ReadToList 可能集体执行本函数。
 	/// </summary>
-	internal override void __n280381b4c8703632d91e387f()
+	internal override void RefreshByDB_()
 	{ }
 
 	public string Description()
@@ -769,7 +769,7 @@ public class ESAutoTask : BOItem
 	/// <summary>
 	/// 注意：函数内不可访问DB中的类。ReadToList 可能集体执行本函数。
 	/// </summary>
-	internal override void __n280381b4c8703632d91e387f()
+	internal override void RefreshByDB_()
 	{
 		// Keeps the loaded Id and Name so a rename or save can still find the stored record; must
 		// not touch DB classes, as list loading may call it for many items.

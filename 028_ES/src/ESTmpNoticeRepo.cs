@@ -266,7 +266,7 @@ public class ESTmpNoticeRepo : BOSet
             if (bRet)
             {
                 //重新获取更新公共区的数据
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 this.LogAction(bIsInsert ? 41503 : 41505, "", CESEnum_AppNo.SysConsole, CESEnum_LogType.UserOperation);
             }
             return bRet;

@@ -338,9 +338,9 @@ public class ESTmpWord : cBO
         ObjType = CESEnum_objType.objWord;
         OpType = CESEnum_opType.opOperator;
     }
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
-        base.__n280381b4c8703632d91e387f();
+        base.RefreshByDB_();
         // Keeps a copy of the bound form id after converting descriptions to specs.
         RtId_0=RtId;
     }

@@ -778,7 +778,7 @@ public class ESTmpWordRepo : cBORepo
 
             bool r = CommitTrans(ref b);
             if (r)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             return r;
         }
         catch (System.Exception ex)
@@ -1004,7 +1004,7 @@ public class ESTmpWordRepo : cBORepo
                 r = CommitTrans(ref b);
 
             if (r)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             return r;
         }
         catch (System.Exception ex)

@@ -18,7 +18,7 @@ public class ESToken:BOItem
     public string UserLogin = "";
     public ESEnum_TokenState State;
     internal DateTime CreateTime;
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

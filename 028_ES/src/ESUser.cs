@@ -497,7 +497,7 @@ public class ESUser : BOItem
         pwdOnlyInMemory = false;
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
         _originalId = Id;

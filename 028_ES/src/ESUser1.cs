@@ -114,7 +114,7 @@ public class ESUser1 : BOItem {
         OtpTokenId = "";
     }
 
-    internal override void __n280381b4c8703632d91e387f() {
+    internal override void RefreshByDB_() {
         ExistsInDB = true;
         this.OrigId = Id;
         this.OrigName = Name;

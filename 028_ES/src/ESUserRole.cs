@@ -51,7 +51,7 @@ public class ESUserRole : BOItem
     /// </summary>
     public bool BuiltIn = false;
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

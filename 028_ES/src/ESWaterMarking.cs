@@ -29,7 +29,7 @@ public class ESWaterMarking : BOItem
     /// <summary>
     /// Marks the item as stored and snapshots RtId and SheetId into their underscore copies.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.ExistsInDB = true;
         this._RtId = this.RtId;

@@ -169,7 +169,7 @@ public class ESWebApi : BOItem
     /// <summary>
     /// 保存之前形成当前对象的快照
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
         Id_0 = Id;

@@ -911,7 +911,7 @@ public class ESWebApiRepo : BOSet
 
             if (bResult2)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
 
             // Only a plain add is logged. A rebuild started from Update is logged by Update.
@@ -1013,7 +1013,7 @@ public class ESWebApiRepo : BOSet
             {
                 // The update log is written only after a successful commit, for both the rebuild
                 // and the in-place path.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
 
                 LogAction((int)LogResNo.upd_logFunc, GetErrMsg((int)LogResNo.upd_logDesc, x.Name), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation);
             }

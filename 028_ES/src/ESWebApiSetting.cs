@@ -21,7 +21,7 @@ public class ESWebApiSetting : BOItem
     /// </summary>
     public int Id_0 { get { return _Id1; } internal set { _Id1 = value; } }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // After the Id is generated the row is in the table, so the next Save updates instead of
         // adding.

@@ -92,7 +92,7 @@ public class ESWebApiSettingRepo : BOSet
             bool ok = this.CommitTrans(ref isDebug);
             if (ok)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return ok;
         }

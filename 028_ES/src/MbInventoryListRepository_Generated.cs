@@ -320,7 +320,7 @@ public partial class MbInventoryListRepository : BOSet
 		{
 			ThrowError(ErrInfo);
 		}  
-		data_.__n280381b4c8703632d91e387f();//事后事件
+		data_.RefreshByDB_();//事后事件
 	}
  
 

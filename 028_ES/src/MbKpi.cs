@@ -253,7 +253,7 @@ public class MbKpi : BOItem
     /// Copies the current KPId into KPId_0 and marks the item as existing in the database, so a
     /// later change to KPId can still be compared with the stored id.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         KPId_0 = KPId;
         ExistsInDB = true;

@@ -160,7 +160,7 @@ public class MbKpiRepository : BOSet
             ThrowError(ErrInfo);
         }
         // Runs only after KPId has been assigned and the row added.
-        data.__n280381b4c8703632d91e387f();
+        data.RefreshByDB_();
     }
 
     private void SaveDataRow(MbKpi data)

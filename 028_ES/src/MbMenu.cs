@@ -130,7 +130,7 @@ public class MbMenu : cBO
     /// （新建对象实例时已经有初始值是当时记录的database值，在对象存续期间值通常会发生改变，
     /// 这个方法用于复制新的初始值）
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         _menuId = MenuId;
 

@@ -26,7 +26,7 @@ public class  MbUserSet : BOItem
     }
 
     
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.UserId_0 = this.UserId;
         this.ExistsInDB = true;
@@ -92,7 +92,7 @@ public class MbUserSetRepository : BOSet
         {
             ThrowError(base.ErrInfo);
         }
-        x.__n280381b4c8703632d91e387f();
+        x.RefreshByDB_();
     }
 
     private void UpdateItem(MbUserSet x)

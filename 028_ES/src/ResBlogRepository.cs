@@ -113,7 +113,7 @@ public class ResBlog : BOItem
         }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this._ResId_0 = this.ResId;
         this.ExistsInDB = true;

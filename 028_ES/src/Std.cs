@@ -56,7 +56,7 @@ public class StdBase : BOItem
     /// Marks the item as stored and keeps a snapshot of Id and Name in Id_0 and Name_0, so the
     /// values as stored stay available after Id or Name is changed.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // 存在标志
         this.ExistsInDB = true;

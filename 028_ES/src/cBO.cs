@@ -133,7 +133,7 @@ public class cBO : BOItem
     /// Snapshots the current ObjId, Name and No as the loaded baseline, and marks the object as
     /// existing in the database.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ObjId_0 = ObjId;
         Name_0 = Name;

@@ -347,7 +347,7 @@ public class cESBannerRepo : cBORepo
             return false;
         }
         // The id is only known after the insert, so it is copied back into the banner here.
-        banner.__n280381b4c8703632d91e387f();
+        banner.RefreshByDB_();
         return true;
     }
     /// <summary>

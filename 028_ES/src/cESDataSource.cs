@@ -350,7 +350,7 @@ public class cESDataSource : BOItem
     /// Copies the current Id and Name into the database-side DbId and DbName and sets ExistsInDB,
     /// so afterwards the object counts as already stored under those values.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // Set the database id
         this.DbId = this.Id;

@@ -87,7 +87,7 @@ using ESBasic;
                 bool bCommited = CommitTrans(ref bTrans);
                 if (bCommited)
                 {
-                    f.__n280381b4c8703632d91e387f();
+                    f.RefreshByDB_();
 
                     if (!string.IsNullOrEmpty(renameSpec))
                     {
@@ -287,7 +287,7 @@ using ESBasic;
                 bool bCommited = CommitTrans(ref bTrans);
                 if (bCommited)
                 {
-                    t.__n280381b4c8703632d91e387f();
+                    t.RefreshByDB_();
 
                     if (!string.IsNullOrEmpty(renameSpec))
                     {

@@ -878,7 +878,7 @@ public class cESMapNode : BOItem
     /// orgNodeId keeps the id as loaded, so a later change of NodeId can be compared against the
     /// stored one.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         orgNodeId = NodeId;
         ExistsInDB = true;
@@ -919,7 +919,7 @@ public class cESLine : BOItem
     internal int orgMapId;
     public int MapId;
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         orgMapId = MapId;
         ExistsInDB = true;
@@ -954,7 +954,7 @@ public class cESMap : BOItem
     /// When a map is loaded, the original ids of its nodes are also reset, because nodes loaded as
     /// part of a map may not get their own AcceptLoaded call.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         orgMapId = MapId;
         ExistsInDB = true;

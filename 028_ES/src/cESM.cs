@@ -929,7 +929,7 @@ public partial class cESM : BaseDBOperator
             // Runs only after a successful commit, so the object keeps its pre-save state if the
             // transaction fails.
             if (RetV)
-                v.__n280381b4c8703632d91e387f();
+                v.RefreshByDB_();
 
             return RetV;
         }
@@ -968,7 +968,7 @@ public partial class cESM : BaseDBOperator
 
             bool RetV = CommitTrans(ref isLocalTransOpen);
             if (RetV)
-                t.__n280381b4c8703632d91e387f();
+                t.RefreshByDB_();
 
             return RetV;
         }

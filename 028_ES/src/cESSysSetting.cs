@@ -433,7 +433,7 @@ public class cESSysSetting : BOItem
         HideESHelper = false;
 	}
     #endregion
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

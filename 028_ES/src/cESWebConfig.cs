@@ -238,7 +238,7 @@ public class cESWebConfig : BOItem
 	}
     #endregion
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

@@ -72,7 +72,7 @@ public class cNFSServer : BOItem
         set { _winUserPwd = value; }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
 
     }

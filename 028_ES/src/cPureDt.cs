@@ -303,7 +303,7 @@ public class cPureDt : BOItem
   /// <summary>
   /// 把内存里的属性不断更新到原属性数据集里
   /// </summary>
-  internal override void __n280381b4c8703632d91e387f()
+  internal override void RefreshByDB_()
   {
     // Marks the table as stored and takes a snapshot: the current Id, Name and each field's Id and
     // Name become the _0 values, and every field is added to OrgFields. A field Id that m_lFields

@@ -593,7 +593,7 @@ public class cCasePrtLog : BOItem
     /// <summary>
     /// Items filled from the database are marked as existing.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.ExistsInDB = true;
     }
@@ -637,7 +637,7 @@ public class cRepCase : BOItem
     /// <summary>
     /// Id_0 records the id as loaded, so a later change of Id can still be compared against it.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         this.ExistsInDB = true;
         this.Id_0 = this.Id;

@@ -86,7 +86,7 @@ public class cRepCaseRepo : BOSet
         r.FillUser = r.Filler.UserName;
         r.LstFiller.UserId = MainTable.GetFldValue<int>("LstFiller", row);
         r.LstFiller.UserName = MainTable.GetFldValue<string>("LstFillerName", row);
-        r.__n280381b4c8703632d91e387f();
+        r.RefreshByDB_();
         return r;
     }
 

@@ -381,7 +381,7 @@ public class cRuleBase : BOItem
 	{
 		return true;
 	}
-	internal override void __n280381b4c8703632d91e387f()
+	internal override void RefreshByDB_()
 	{
 		ExistsInDB = true;
 		m_oRuleId_Old = RuleId;

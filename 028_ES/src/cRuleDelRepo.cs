@@ -123,7 +123,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
             bRet = CommitTrans(ref bTrans);
             // Listeners are notified only after the commit succeeds.
             if (bRet)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             return bRet;
         }
         catch (Exception e)
@@ -229,7 +229,7 @@ public class cRuleDelCaseRepo : cRuleBaseRepo
 
             bRet = CommitTrans(ref bTrans);
             if (bRet)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             return bRet;
         }
         catch (Exception e)

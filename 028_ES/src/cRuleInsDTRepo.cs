@@ -288,7 +288,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             if (TempVar_1)
             {
                 // Called only after a successful commit.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
 
             return TempVar_1;
@@ -542,7 +542,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             bool TempVar_1 = CommitTrans(ref IfFromOut);
             if (TempVar_1)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
 
             return TempVar_1;

@@ -185,7 +185,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
             if (bCommit)
             {
                 // The object is marked saved only after a successful commit.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return bCommit;
 
@@ -306,7 +306,7 @@ public class cRuleInsDetailRepo: cRuleBaseRepo
 
             if (bCommit)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return bCommit;
         }

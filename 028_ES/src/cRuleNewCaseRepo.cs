@@ -383,7 +383,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             bool cmt = CommitTrans(ref ifinner);
             // The in-memory rule is refreshed only after the commit succeeds.
             if (cmt)
-            { basex.__n280381b4c8703632d91e387f(); }
+            { basex.RefreshByDB_(); }
             return cmt;
         }
         catch (System.Exception ex)
@@ -516,7 +516,7 @@ public class cRuleNewCaseRepo : cRuleBaseRepo
             basex = (cRuleBase)x;
             bool cmt = CommitTrans(ref ifinner);
             if (cmt)
-            { basex.__n280381b4c8703632d91e387f(); }
+            { basex.RefreshByDB_(); }
             return cmt;
         }
         catch (System.Exception ex)

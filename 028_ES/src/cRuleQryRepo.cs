@@ -591,7 +591,7 @@ public class cRuleQryRepo:BOSet
             if (ret)
             {
                 // Saved state is applied only after a successful commit.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return ret;
         }
@@ -688,7 +688,7 @@ public class cRuleQryRepo:BOSet
             bool ret = base.CommitTrans(ref locTrans);
             if (ret)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return ret;
         }

@@ -180,7 +180,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
             bool r = this.CommitTrans(ref startRT);
             // This runs only after a successful commit.
             if (r)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
 
             return r;
         }
@@ -295,7 +295,7 @@ public class cRuleUpdRepo : cRuleBaseRepo{
 
             bool r = CommitTrans(ref startRT);
             if (r)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
 
             return r;
         }

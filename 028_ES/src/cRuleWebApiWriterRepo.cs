@@ -189,7 +189,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             // Change marks are cleared only after a successful commit, so a failed save leaves x
             // still marked as changed.
             if (ret)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
 
             return ret;
         }
@@ -323,7 +323,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
 
             bool ret = CommitTrans(ref flag);
             if (ret)
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
 
             return ret;
 

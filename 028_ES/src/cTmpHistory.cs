@@ -20,7 +20,7 @@ public class cTmpHistory : BOItem
     /// Called after a successful insert. Marking ExistsInDB makes the next Save update this row
     /// instead of inserting a new one.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         m_iOldid = Id;
         ExistsInDB = true;
@@ -193,7 +193,7 @@ public class cTmpHistoryRepo:BOSet
         }
         // Runs only after Add succeeded, so a failed insert leaves ExistsInDB false and the next
         // Save inserts again.
-        history.__n280381b4c8703632d91e387f();
+        history.RefreshByDB_();
     }
     private void UpdTmpHistory(cTmpHistory history)
     {

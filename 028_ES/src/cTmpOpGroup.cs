@@ -12,7 +12,7 @@ public class cTmpOpGroup : BOItem
     public string RtId = "";
     public int OpGroupId = 0;
     internal int m_iOldOpGroupId = 0;
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         m_iOldOpGroupId = OpGroupId;
         ExistsInDB = true;

@@ -599,7 +599,7 @@ public partial class cTmpRepo:cBORepo
             bool re = this.CommitTrans(ref trans);
             if (re)
             {
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
             }
             return re;
         }

@@ -55,7 +55,7 @@ public class cTpCustomSetting : BOItem
 		this.HideESHelper = false;
 	}
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
 	{
 	}
     public bool ShowSavePwd

@@ -94,7 +94,7 @@ public class cWorkflow : BOItem
     /// Marks the workflow as saved. The current ids are copied into their _0 fields so later edits
     /// can be compared against the stored values. Deleted tasks keep their previous TId_0.
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         ExistsInDB = true;
         PId_0 = PId;

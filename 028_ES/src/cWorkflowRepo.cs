@@ -222,7 +222,7 @@ public class cWorkflowRepo : BOSet1
             foreach (cWfTask t in wf.Tasks)
                 SaveTask(wf, t);
             SaveLinks(wf);
-            wf.__n280381b4c8703632d91e387f();
+            wf.RefreshByDB_();
             return true;
         }
         catch (ESCustomedException ex)
@@ -853,7 +853,7 @@ public class cWorkflowRepo : BOSet1
         }
         foreach (cWfLink l in ReadLinks(byPId, wf.Tasks))
             wf.AddRoute(l);
-        wf.__n280381b4c8703632d91e387f();
+        wf.RefreshByDB_();
         return wf;
     }
 

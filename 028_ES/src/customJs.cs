@@ -924,7 +924,7 @@ public class ESOAuthToken : BOItem
         }
     }
 
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
     }
 }

@@ -177,7 +177,7 @@ public class DataGridStyle : BOItem {
     /// Runs once the record has been read from storage: it copies Id into OriginalId and sets
     /// ExistsInDB, so later saves treat the record as already stored.
     /// </summary>
-    internal override void __n81eaf965d20f65dafc1ca132() {
+    internal override void RefreshByDB_() {
         // The order matters only if Id is changed after loading. OriginalId keeps the key the
         // stored row was read under, so it must be copied here, before any caller edits Id.
         this.OriginalId = this.Id;

@@ -123,7 +123,7 @@ public class ESUserAddPropSetting : BOItem
     /// <summary>
     /// 保存以后的事件
     /// </summary>
-    internal override void __n280381b4c8703632d91e387f()
+    internal override void RefreshByDB_()
     {
         // Captures the persisted state so later edits to Id, Name or InnerType can be compared
         // against what is stored; these Saved* values change only here or via internal setters.

@@ -25,7 +25,7 @@ namespace BribeNex
 				m_oDBMSType = value;
 			}
 		}
-		internal virtual void __n280381b4c8703632d91e387f() { }
+		internal virtual void RefreshByDB_() { }
 
 		/// <summary>
 		/// 用来操作创建者信息，对于非数据表来说是必须的，对于数据表来说是可选的

@@ -272,7 +272,7 @@ namespace CASDBWrapperLib
                 r = CommitTrans(ref tmpTrans);
                 if (r && !this.m_bInTransTriggerByOther)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 return r;
             }
@@ -471,7 +471,7 @@ namespace CASDBWrapperLib
                 r = CommitTrans(ref tmpTrans);
                 if (r)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 return r;
             }

@@ -41,7 +41,7 @@ namespace CE3Rule
         /// <summary>
         /// Keeps the task id as loaded and marks the plan as already stored.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             RecTaskId = TaskId;
             ExistsInDB = true;

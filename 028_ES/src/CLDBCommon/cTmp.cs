@@ -227,11 +227,11 @@ namespace CLDBCommon
             this.OpType = CESEnum_opType.opOperator;
         }
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // The base conversion runs first, then the snapshot fields are taken from the current
             // public values.
-            base.__n280381b4c8703632d91e387f();
+            base.RefreshByDB_();
 
             // Copies the current id and the lock, delete-lock and hide expression texts and specs
             // into their internal twins; calling it again overwrites the earlier snapshot.

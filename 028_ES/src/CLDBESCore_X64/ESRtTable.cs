@@ -117,7 +117,7 @@ namespace CLDBESCore_X64
         /// Marks the region as saved: the current Id and Name become the last-saved values, and
         /// each field in Fields is marked the same way.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             ExistsInDB = true;
             
@@ -125,7 +125,7 @@ namespace CLDBESCore_X64
             Name_0 = Name;
             foreach (ESRtFieldWord field in Fields)
             {
-                field.__n280381b4c8703632d91e387f();
+                field.RefreshByDB_();
             }
         }
 

@@ -18,7 +18,7 @@ namespace CLESCore
         /// Rows loaded from the database are marked as existing, which the base class uses to
         /// choose between update and insert.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             ExistsInDB = true;
         }

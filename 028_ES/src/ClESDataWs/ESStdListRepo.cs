@@ -366,7 +366,7 @@ namespace ClESDataWs
                 bool bRet = CommitTrans(ref bNewTrans); //PrxCmmTrans
                 if (bRet)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 if (bRet)
                 {
@@ -488,7 +488,7 @@ namespace ClESDataWs
                 bool bRet = CommitTrans(ref bNewTrans); //调用PrxCmmTrans
                 if (bRet)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 if (bRet)
                 {

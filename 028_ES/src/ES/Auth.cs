@@ -28,7 +28,7 @@ namespace ES
         /// </summary>
         public CESEnum_SyncRole SyncRole = CESEnum_SyncRole.All;
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // Records the loaded key, name and alias, and marks the item as stored, so that later
             // changes to these fields can be told apart from the saved values.

@@ -541,7 +541,7 @@ namespace ES
         /// <summary>
         /// Marks the object as stored and takes the current Id and Name as the loaded baseline.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             this.ExistsInDB = true;
             this.Id_0 = this.Id;

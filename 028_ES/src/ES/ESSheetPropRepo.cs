@@ -596,7 +596,7 @@ namespace ES
                         SetErr(Subtable.ErrInfo);
                         return false;
                     }
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 else
                 {

@@ -70,7 +70,7 @@ namespace ES
         }
 
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // Sets the object as stored and keeps the current Id and Name as its stored baseline.
             ExistsInDB = true;

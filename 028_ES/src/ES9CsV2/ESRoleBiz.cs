@@ -66,7 +66,7 @@ namespace ES9CsV2
         /// The _0 copies snapshot the values as loaded, and the item is marked as already stored.
         /// Later edits of Id or Name can then be compared against them.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             Id_0 = Id;
             Name_0 = Name;

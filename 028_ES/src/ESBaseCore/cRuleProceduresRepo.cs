@@ -607,7 +607,7 @@ namespace ESBaseCore
                 bool result = CommitTrans(ref cmtTrans);
                 if (result)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 return result;
             }
@@ -684,7 +684,7 @@ namespace ESBaseCore
                 bool result = CommitTrans(ref cmtTrans);
                 if (result)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 
                 return result;

@@ -368,7 +368,7 @@ namespace ESCore
                 {
                     // Original values are saved only after a commit. After a failed save, Id_0 and
                     // Name_0 still match what is stored.
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 if (bSuc)
                 {
@@ -433,7 +433,7 @@ namespace ESCore
                 bool bSuc = this.CommitTrans(ref bInTrans);
                 if (bSuc)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 if (bSuc)
                 {

@@ -212,7 +212,7 @@ namespace ESCore
                 {
                     // State is reset only after a successful commit, so a failed save leaves the
                     // object's state as it was.
-                    x.__n280381b4c8703632d91e387f(); // 重置一下相关属性
+                    x.RefreshByDB_(); // 重置一下相关属性
                 }
                 return ifSucc;
             }
@@ -349,7 +349,7 @@ namespace ESCore
                 bool ifSucc = this.CommitTrans(ref ifTrans);
                 if (ifSucc)
                 {
-                    x.__n280381b4c8703632d91e387f();     // 设置为已经是数据中的旧值
+                    x.RefreshByDB_();     // 设置为已经是数据中的旧值
                 }
 
                 return ifSucc;

@@ -510,7 +510,7 @@ namespace ESCore3
                 }
                 else
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 // Logging runs only after a successful commit, so a failed save writes no log
                 // entry.
@@ -654,7 +654,7 @@ namespace ESCore3
                 }
                 else
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 LogAction((int)Enum_MsgId.upd_logFunc, GetErrMsg((int)Enum_MsgId.upd_logDesc, x.Name));
                 return true;

@@ -14,9 +14,9 @@ namespace ESCore3
         /// <summary>Whether the category is a zone of the mobile site (no column holds it yet: false as read).</summary>
         public bool IsMbZone;
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
-            base.__n280381b4c8703632d91e387f();
+            base.RefreshByDB_();
             SuperId_0 = SuperId;
             ClassName_0 = ClassName;
         }

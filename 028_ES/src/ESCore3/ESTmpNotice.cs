@@ -14,7 +14,7 @@ namespace ESCore3
         /// <summary>
         /// Copies Expr into tep and sets ExistsInDB to true.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             tep=Expr;
             ExistsInDB = true;

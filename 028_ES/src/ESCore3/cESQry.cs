@@ -126,10 +126,10 @@ namespace ESCore3
         /// Keeps copies of the id, name and task id, so later edits can be compared against the
         /// values that were saved.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
 
-            base.__n280381b4c8703632d91e387f();
+            base.RefreshByDB_();
 
             this.hla = this.Id;
             this.Name_0 = this.Name;
@@ -1179,7 +1179,7 @@ namespace ESCore3
         /// Does not call the base version. It records the reminder id and marks the object as
         /// already stored.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
 
             this.OldRmdId = this.RmdId;

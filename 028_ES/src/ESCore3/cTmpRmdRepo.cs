@@ -231,7 +231,7 @@ namespace ESCore3
 
             // Old values are refreshed only after a successful insert, so the next rename check
             // compares against the saved name.
-            tmpRmd.__n280381b4c8703632d91e387f();
+            tmpRmd.RefreshByDB_();
         }
         private void Modify(cTmpRmd tmpRmd)
         {

@@ -572,8 +572,8 @@ namespace ESOCO2Sync
                 }
                 else
                 {
-                    syncSetting.__n280381b4c8703632d91e387f();
-                    syncSetting.DistServer.__n280381b4c8703632d91e387f();
+                    syncSetting.RefreshByDB_();
+                    syncSetting.DistServer.RefreshByDB_();
                     ESLogItem i = new ESLogItem(ResourceExternal.Name(36620), ResourceExternal.Name(36620), CESEnum_AppNo.ExcelClient, CESEnum_LogType.UserOperation, "");
                     m_oSysLogRepo.Add(i);
                     return true;

@@ -147,7 +147,7 @@ namespace ESTypeDesign
                 bool bResult  = this.CommitTrans(ref hasStartTrans);
                 // OnSaved runs only after a successful commit.
                 if (bResult)
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 return bResult;
             }
             catch (System.Exception ex)
@@ -258,7 +258,7 @@ namespace ESTypeDesign
 
                 bool bResult = this.CommitTrans(ref hasStartTrans);
                 if (bResult)
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 return bResult;
             }
             catch (System.Exception ex)

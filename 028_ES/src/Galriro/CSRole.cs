@@ -21,7 +21,7 @@ namespace Galriro
         /// <summary>
         /// Copies Id and Name into the snapshot. RoleIds has no snapshot.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             Id_0 = Id;
             Name_0 = Name;
@@ -282,7 +282,7 @@ namespace Galriro
 
                 }
 
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 return b1;
 
 
@@ -364,7 +364,7 @@ namespace Galriro
         /// <summary>
         /// A session has no snapshot fields, so there is nothing to copy.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
 
         }

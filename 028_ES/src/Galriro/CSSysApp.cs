@@ -43,7 +43,7 @@ namespace Galriro
         /// Runs after a committed save. It copies Id and Name into the snapshot and marks the item
         /// as stored, so the next Save takes the update path.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             Id_0 = Id;
             Name_0 = Name;
@@ -258,7 +258,7 @@ namespace Galriro
                 // the snapshot as it was.
                 if (b2)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
 
                 return b2;

@@ -39,7 +39,7 @@ namespace n
         /// This copies ListId into ListId_0 and marks the object as existing in the database. It
         /// runs after the object has been filled from storage.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             ListId_0 = ListId;
             ExistsInDB = true;

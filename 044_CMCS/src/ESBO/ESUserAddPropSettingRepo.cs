@@ -266,7 +266,7 @@ namespace ESBO
                 }
                 // Saved values are refreshed only after a successful commit, so a failed save
                 // leaves the old InnerType in place for comparison on the next try.
-                x.__n280381b4c8703632d91e387f();
+                x.RefreshByDB_();
                 return true;
             }
             catch (Exception e)

@@ -74,7 +74,7 @@ namespace Calteza.Talterel
         /// which then hold the values as last stored. It also clears the IsDelete and IsChange
         /// flags.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             this.ExistsInDB = true;
             this.bId = this.Id;

@@ -63,7 +63,7 @@ namespace ES.Business
             RootPath = "";
         }
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // The saved id is recorded before the row is marked as existing. This keeps the id
             // that is stored in the database.

@@ -70,7 +70,7 @@ namespace ES.Business
             Direction = CESEnum_SyncDirection.All;
         }
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // After a save, the row is marked as existing so later saves update it.
             ExistsInDB = true;

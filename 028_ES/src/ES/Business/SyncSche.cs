@@ -55,7 +55,7 @@ namespace ES.Business
             Msg = "";
         }
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // After a save, the row is marked as existing so the next save updates it instead of
             // inserting it again.

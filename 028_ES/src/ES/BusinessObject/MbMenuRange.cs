@@ -20,7 +20,7 @@ namespace ES.BusinessObject
         public string Title { get; set; }
         public string Prop { get; set; }
 
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             // After an insert, records the id the row was saved under, so the next Save takes the
             // update path.
@@ -168,7 +168,7 @@ namespace ES.BusinessObject
             {
                 this.ThrowError(this.ErrInfo);
             }
-            x.__n280381b4c8703632d91e387f();
+            x.RefreshByDB_();
         }
 
         void _Update(MbMenuRange x)

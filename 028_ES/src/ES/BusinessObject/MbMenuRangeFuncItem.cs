@@ -22,7 +22,7 @@ namespace ES.BusinessObject
         /// After an insert, marks the item as stored and keeps bakItemId equal to the ItemId it was
         /// saved under.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             bakItemId = ItemId;
             ExistsInDB = true;

@@ -191,7 +191,7 @@ namespace ES.BusinessObject
                 // CommitTrans is reached.
                 this.ThrowError(this.ErrInfo);
             }
-            x.__n280381b4c8703632d91e387f();
+            x.RefreshByDB_();
         }
 
         void _Update(MbMenu x)

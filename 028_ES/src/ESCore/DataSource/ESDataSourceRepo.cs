@@ -285,7 +285,7 @@ namespace ESCore.DataSource
                 {
                     ThrowError(this.MainTable.ErrInfo);
                 }
-                dataSource.__n280381b4c8703632d91e387f();
+                dataSource.RefreshByDB_();
                 return dataSource;
             }
             catch (Exception ex)
@@ -316,7 +316,7 @@ namespace ESCore.DataSource
                 {
                     ThrowError(this.ErrInfo);
                 }
-                dataSource.__n280381b4c8703632d91e387f();
+                dataSource.RefreshByDB_();
                 return dataSource;
             }
             catch (Exception ex)

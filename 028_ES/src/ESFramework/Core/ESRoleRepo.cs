@@ -444,7 +444,7 @@ namespace ESFramework.Core
                 {
                     // Runs only after a successful commit. A failed Add or Update, or a failed
                     // commit, skips it.
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
 
                 return r;

@@ -320,7 +320,7 @@ namespace WCFServiceWebRole1.ESData
                 // AfterSave runs only once the commit has succeeded.
                 if (bSaveMain)
                 {
-                    oStd.__n280381b4c8703632d91e387f();
+                    oStd.RefreshByDB_();
                 }
                 return bSaveMain;
             }

@@ -236,7 +236,7 @@ public class cWorkItem : BOItem, IComparable {
             return false;
         }
     }
-    internal override void __n280381b4c8703632d91e387f() {
+    internal override void RefreshByDB_() {
     }
     public int CompareTo(object obj) {
         try {

@@ -171,7 +171,7 @@ namespace ESBasic.ObjectManagement.ESCBO
         /// After a save, the current Id and Name become the baseline values kept in Id_0 and
         /// Name_0.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             this.ExistsInDB = true;
             Id_0 = Id;

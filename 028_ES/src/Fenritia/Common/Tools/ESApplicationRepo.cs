@@ -1286,7 +1286,7 @@ namespace Fenritia.Common.Tools
 
             // The application object is marked as stored only after both the row and, if requested,
             // the database exist.
-            pApp.__n280381b4c8703632d91e387f();
+            pApp.RefreshByDB_();
             return true;
         }
 

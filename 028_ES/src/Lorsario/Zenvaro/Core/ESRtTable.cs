@@ -542,7 +542,7 @@ namespace Lorsario.Zenvaro.Core
         /// Records the current Id, Name and DtId as the known stored values, so later comparisons
         /// such as PkChanged have a base.
         /// </summary>
-        internal override void __n280381b4c8703632d91e387f()
+        internal override void RefreshByDB_()
         {
             this.ExistsInDB = true;
             Id_0 = Id;
@@ -551,7 +551,7 @@ namespace Lorsario.Zenvaro.Core
 
             foreach (ESRtField _fld in Fields)
             {
-                _fld.__n280381b4c8703632d91e387f();
+                _fld.RefreshByDB_();
             }
         }
 

@@ -1252,7 +1252,7 @@ namespace ES.Data.ESDesigner.ESRepo
                 // not started by another party.
                 if (R && !m_bInTransTriggerByOther)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
 
                 return R;

@@ -225,7 +225,7 @@ namespace com.alvorio.elasticsearch.core
                 {
                     // Runs only after a successful commit, so the object is left untouched when
                     // the save fails.
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 return b;
             }
@@ -271,7 +271,7 @@ namespace com.alvorio.elasticsearch.core
                 bool b = CommitTrans(ref trans);
                 if (b)
                 {
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
                 }
                 return b;
             }

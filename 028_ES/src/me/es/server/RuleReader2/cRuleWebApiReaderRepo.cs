@@ -717,7 +717,7 @@ namespace me.es.server.RuleReader2
                 bool ret = CommitTrans(ref bok);
                 // OnSaved is called only when the commit succeeds.
                 if (ret)
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
 
                 return ret;
             }
@@ -931,7 +931,7 @@ namespace me.es.server.RuleReader2
 
                 bool ret = CommitTrans(ref bok);
                 if (ret)
-                    x.__n280381b4c8703632d91e387f();
+                    x.RefreshByDB_();
 
                 return ret;
             }
