@@ -680,7 +680,7 @@ public abstract class BOSet : BaseDBOperator
                 m_oDba.BeginQueryBatch();
             // When the check is true, sub tables are found with the main filter joined through the
             // keys. Otherwise they are found by the main primary key.
-            bool filter = MainTable.iuoAdHZEFn();
+            bool filter = MainTable.HasFilter();
             foreach (string tname in ts)
             {
                 // 查询子表
@@ -930,7 +930,7 @@ public abstract class BOSet : BaseDBOperator
             // 同步的进行查询请求服务器
             if (exec)
                 m_oDba.BeginQueryBatch();
-            bool filter = MainTable.iuoAdHZEFn();
+            bool filter = MainTable.HasFilter();
 
             // 查询子表
             for (int i = 0; i < ts.Length; i++)
