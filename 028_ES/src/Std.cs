@@ -104,7 +104,7 @@ public class StdBase : BOItem
         // 如果是日期型 并且 是动态日期
         if ((CESEnum_BaseType)Pubfunc.ToInt(strBaseType) == CESEnum_BaseType.esBaseTypeDate && Pubfunc.ToInt(item_date) != (int)CesEnum_FilterDateType.CesUserDefined)
         {
-            p73AD_TransDateType2RealDate(strFldName, strOpCode, (CesEnum_FilterDateType)Pubfunc.ToInt(item_date), ref cfgParam, ref strCond, sysDate);
+            TransDateType2RealDate(strFldName, strOpCode, (CesEnum_FilterDateType)Pubfunc.ToInt(item_date), ref cfgParam, ref strCond, sysDate);
 
             return strCond;
         }
@@ -260,7 +260,7 @@ public class StdBase : BOItem
     /// Turns a relative period into the half-open range [d1, d2), with d2 being the first moment
     /// after the period. The operator then picks which bound to compare against.
     /// </summary>
-    private void p73AD_TransDateType2RealDate(string strFldName, string strOpCode, CesEnum_FilterDateType iDayType, ref cESParams cfgParam, ref string strCond, DateTime sysDate)
+    private void TransDateType2RealDate(string strFldName, string strOpCode, CesEnum_FilterDateType iDayType, ref cESParams cfgParam, ref string strCond, DateTime sysDate)
     {
         DateTime d1 = sysDate;
         DateTime d2 = sysDate;
