@@ -11,9 +11,9 @@ public class ESGlobalSafeRepo : BOSet
     public ESGlobalSafeRepo() {
         Init_();
     }
-    private const int dse = 3000;
+    private const int cnnErrOffSet = 3000;
 
-    enum ec {
+    enum ErrNos {
         Undefined = -1,
         loginRule_not_found = 3001,
         fail_to_get_loginRule=3002,
@@ -201,7 +201,7 @@ public class ESGlobalSafeRepo : BOSet
         // The query can succeed with no row, which is reported separately as loginRule_not_found.
         if (MainTable.RecordNum == 0)
         {
-            SetErr((int)ec.loginRule_not_found);
+            SetErr((int)ErrNos.loginRule_not_found);
             return null;
         }
         return _getrule();
@@ -222,7 +222,7 @@ public class ESGlobalSafeRepo : BOSet
             // only on success.
             CommitTrans(ref tr);
             if (b) {
-                LogAction((int)ESGlobalSafeRepo.ec.set_loginRule, GetErrMsg((int)ec.set_loginRule));
+                LogAction((int)ESGlobalSafeRepo.ErrNos.set_loginRule, GetErrMsg((int)ErrNos.set_loginRule));
             }
             return b;
         } catch(Exception e) {
@@ -241,7 +241,7 @@ public class ESGlobalSafeRepo : BOSet
         }
         if (MainTable.RecordNum == 0)
         {
-            SetErr((int)ec.aclRule_not_found);
+            SetErr((int)ErrNos.aclRule_not_found);
             return null;
         }
         return _getacl();
@@ -262,7 +262,7 @@ public class ESGlobalSafeRepo : BOSet
             CommitTrans(ref tr);
             if (b)
             {
-                LogAction((int)ESGlobalSafeRepo.ec.set_aclRule, GetErrMsg((int)ec.set_aclRule));
+                LogAction((int)ESGlobalSafeRepo.ErrNos.set_aclRule, GetErrMsg((int)ErrNos.set_aclRule));
             }
 
             //若当前数据库是ESSystem，将各应用设计成员同步一下

@@ -19,7 +19,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
 {
     ESHome m_HomeSettingTmp = null;
 
-    enum en
+    enum PwdCheckType
     {
         normal=0,
         pwdIsMd5,//已用md5进行加密（md5(md5-32位大写文本)）
@@ -133,37 +133,37 @@ public class ESUserConnSvr1Repo : BaseDBOperator
             }
 
 
-            en verifyLvl = (en)connApplyInfo.userVerifyLevel;
-            if (verifyLvl == en.notVerifyPwd && !toLogin)
+            PwdCheckType verifyLvl = (PwdCheckType)connApplyInfo.userVerifyLevel;
+            if (verifyLvl == PwdCheckType.notVerifyPwd && !toLogin)
             {
-                verifyLvl = en.normal;
+                verifyLvl = PwdCheckType.normal;
             }
 
             if (connApplyInfo.noAuthFromCmd)
             {
                 if (toLogin)
                 {
-                    verifyLvl = en.notVerifyPwd;
+                    verifyLvl = PwdCheckType.notVerifyPwd;
                 }                
             }
 
 
             if (connApplyInfo.uidMatchedByFp!=0)
             {
-                verifyLvl = en.notVerifyPwd;
+                verifyLvl = PwdCheckType.notVerifyPwd;
             }
 
             if (!string.IsNullOrEmpty(connApplyInfo.loginAddtional) && validateLoginAddtional(connApplyInfo))
             {
                 if (toLogin)
                 {
-                    verifyLvl = en.notVerifyPwd;
+                    verifyLvl = PwdCheckType.notVerifyPwd;
                 }
             }
 
             if (ExternalVerify.IDMLdapVerify(tmpConnState, connApplyInfo.loginName, connApplyInfo.pwd))
             {
-                verifyLvl = en.notVerifyPwd;
+                verifyLvl = PwdCheckType.notVerifyPwd;
             }
 
 
@@ -362,7 +362,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
         return result;
     }
 
-    private Boolean ValidateUser(ESUser1Repo u, ref ESUser1 user, ref string loginName, string pwd, ref int errTimes,ref Boolean pwdExpired, ref CESEnum_LoginErrResult loginErr, string ipAddr = "",int pwdExpireDays=0,en verifyLvl=en.normal,int uidMatchedByFp=0,string verCode="",CESEnum_LoginType loginType=CESEnum_LoginType.logPC, string db="",string macAddr="")
+    private Boolean ValidateUser(ESUser1Repo u, ref ESUser1 user, ref string loginName, string pwd, ref int errTimes,ref Boolean pwdExpired, ref CESEnum_LoginErrResult loginErr, string ipAddr = "",int pwdExpireDays=0,PwdCheckType verifyLvl=PwdCheckType.normal,int uidMatchedByFp=0,string verCode="",CESEnum_LoginType loginType=CESEnum_LoginType.logPC, string db="",string macAddr="")
     {
         try
         {
@@ -381,19 +381,19 @@ public class ESUserConnSvr1Repo : BaseDBOperator
             else
             {
                 CESEnum_KeyName keyType = CESEnum_KeyName.esByNo;
-                if (loginType == CESEnum_LoginType.logDing && verifyLvl==en.notVerifyPwd)
+                if (loginType == CESEnum_LoginType.logDing && verifyLvl==PwdCheckType.notVerifyPwd)
                 {
                     keyType = CESEnum_KeyName.esByDingUserId;
                 }
-                else if (loginType == CESEnum_LoginType.logWx && verifyLvl == en.notVerifyPwd)
+                else if (loginType == CESEnum_LoginType.logWx && verifyLvl == PwdCheckType.notVerifyPwd)
                 {
                     keyType = CESEnum_KeyName.esByWxUserId;
                 }
-                else if (loginType == CESEnum_LoginType.logWxMini && verifyLvl == en.notVerifyPwd)
+                else if (loginType == CESEnum_LoginType.logWxMini && verifyLvl == PwdCheckType.notVerifyPwd)
                 {
                     keyType = CESEnum_KeyName.esByWxMiniOpenId;
                 }
-                else if (loginType == CESEnum_LoginType.logFs && verifyLvl == en.notVerifyPwd)
+                else if (loginType == CESEnum_LoginType.logFs && verifyLvl == PwdCheckType.notVerifyPwd)
                 {
                     keyType = CESEnum_KeyName.esByFsUserId;
                 }
@@ -528,7 +528,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
             DateTime changePwdDay = user.PwdDate;
 
 
-            if (verifyLvl == en.notVerifyPwd)
+            if (verifyLvl == PwdCheckType.notVerifyPwd)
             {
             }
             else
@@ -539,7 +539,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                     {
                         case CESEnum_UserType.General:
                         case CESEnum_UserType.autoReg:
-                            if (verifyLvl == en.pwdIsMd5)
+                            if (verifyLvl == PwdCheckType.pwdIsMd5)
                             {
                                 ///兼容原来的的md5方式加密密码，如网页上新增用户，都打上这个标记
                                 string pwdMd5 = "";
@@ -579,7 +579,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                                     return false;
                                 }
                             }
-                            else if (verifyLvl == en.pwdIsSM3)
+                            else if (verifyLvl == PwdCheckType.pwdIsSM3)
                             {
                                 
                                 string pwdMd5 = "";
@@ -723,7 +723,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                         
                             break;
                         case CESEnum_UserType.DomainUser:
-                            if (verifyLvl != en.normal)
+                            if (verifyLvl != PwdCheckType.normal)
                             {
                                 loginErr = CESEnum_LoginErrResult.kLoginLdapUserPwdNoEnc;
                                 SetErr((int)CESEnum_ErrUserDefine.ErrLdapUserPwdNoEnc);
@@ -742,7 +742,7 @@ public class ESUserConnSvr1Repo : BaseDBOperator
                             }
                             break;
                         case CESEnum_UserType.ldapUser:
-                            if (verifyLvl != en.normal)
+                            if (verifyLvl != PwdCheckType.normal)
                             {
                                 loginErr = CESEnum_LoginErrResult.kLoginLdapUserPwdNoEnc;
                                 SetErr((int)CESEnum_ErrUserDefine.ErrLdapUserPwdNoEnc);

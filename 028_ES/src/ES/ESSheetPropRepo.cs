@@ -276,10 +276,10 @@ namespace ES
 
         /// <summary>
         /// These are the values of NotPrint_rngType as text in PropValue1: specific is "0", All is
-        /// "1" and none is "2". Save compares with dh.specific and Load with 0, so reordering the
+        /// "1" and none is "2". Save compares with PrintScope.specific and Load with 0, so reordering the
         /// members changes what the stored values mean.
         /// </summary>
-        private enum dh
+        private enum PrintScope
         {
             specific, All, none
         }
@@ -478,9 +478,9 @@ namespace ES
                             sp.DisplayValue = "";
                             break;
                         case "NotPrint_rngType":
-                            // dh.specific is 0, so this compares with "0". The All and none
+                            // PrintScope.specific is 0, so this compares with "0". The All and none
                             // choices leave the NotPrint flags in ES_Rtfs as they were.
-                            if (sp.PropValue1==((int)dh.specific).ToString())
+                            if (sp.PropValue1==((int)PrintScope.specific).ToString())
                             {
                                 if (withField)
                                 {
@@ -754,7 +754,7 @@ namespace ES
                             }
                             break;
                         case "NotPrint_rngType":
-                            // Same test as Save's dh.specific, written as 0.
+                            // Same test as Save's PrintScope.specific, written as 0.
                             if (sp.PropValue1 == 0.ToString())
                             {
                                 getFldString_(sp.RtId, sp.Sh, ref fldsys, ref fldname, false);

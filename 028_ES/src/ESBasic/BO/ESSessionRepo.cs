@@ -23,7 +23,7 @@ namespace ESBasic.BO{
 
         #region --  Constant --
 
-        private enum eh
+        private enum ErrCode
         {
             /// <summary>
             /// 未设置
