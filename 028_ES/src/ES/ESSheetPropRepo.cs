@@ -276,7 +276,7 @@ namespace ES
 
         /// <summary>
         /// These are the values of NotPrint_rngType as text in PropValue1: specific is "0", All is
-        /// "1" and none is "2". Save compares with PrintScope.specific and Load with 0, so reordering the
+        /// "1" and none is "2". Save and Load compare with PrintScope.specific, so reordering the
         /// members changes what the stored values mean.
         /// </summary>
         private enum PrintScope
@@ -754,8 +754,7 @@ namespace ES
                             }
                             break;
                         case "NotPrint_rngType":
-                            // Same test as Save's PrintScope.specific, written as 0.
-                            if (sp.PropValue1 == 0.ToString())
+                            if (sp.PropValue1 == ((int)PrintScope.specific).ToString())
                             {
                                 getFldString_(sp.RtId, sp.Sh, ref fldsys, ref fldname, false);
                                 sp.PropValue2 = fldsys;                     //目的存储序号
