@@ -21,12 +21,12 @@ public partial class cESM : BaseDBOperator
     }
     private bool HasMessageRules()
     {
-        if (yr.Count == 0)
+        if (rulesCache.Count == 0)
         {
             return false;
         }
 
-        foreach (cRules rules in yr.Values)
+        foreach (cRules rules in rulesCache.Values)
         {
             foreach (cRuleBase rule in rules)
             {
@@ -42,7 +42,7 @@ public partial class cESM : BaseDBOperator
 
     private void FindPicLinkSpecialFlds(ref bool hasPic, ref bool hasLink, ref bool hasSpecial, bool ifPrepare = true)
     {
-        foreach (ESRtTable tab in yq)
+        foreach (ESRtTable tab in curRtTables)
         {
             foreach (ESRtField fld in tab.Fields)
             {
@@ -79,7 +79,7 @@ public partial class cESM : BaseDBOperator
         {
             if (ifPrepare)
             {
-                zj.cak();
+                casePicRepo.cak();
             }
         }
     }
@@ -96,12 +96,12 @@ public partial class cESM : BaseDBOperator
     {
         if (userId == 0)
         {
-            userId = yj.UserId;
+            userId = curOperator.UserId;
         }
 
         CESType_Operator oper = GetOperator(userId);
         EnsureRuleAgent();
-        yo.InitForApp(rtId, userId, rcId, dataKey, routeId, yq, null, false);
+        sharedRuleAgent.InitForApp(rtId, userId, rcId, dataKey, routeId, curRtTables, null, false);
 
         if (step != 0 && !string.IsNullOrEmpty(wiId))
         {
@@ -124,12 +124,12 @@ public partial class cESM : BaseDBOperator
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(localDba);
             bool tmpFlag = tmpRepo.NeedMakeThumbnail(rtId);
-            zj.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, tmpFlag, true);
+            casePicRepo.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, lockAndHiddenInf.afj, curRtTables, ref picLinkMap, ifAdd, tmpFlag, true);
         }
 
         if (hasLink)
         {
-            zj.CaseSave(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, ym.afj, yq, ref picLinkMap, ifAdd, false, true);
+            casePicRepo.CaseSave(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, lockAndHiddenInf.afj, curRtTables, ref picLinkMap, ifAdd, false, true);
         }
 
         if (hasSpecial)
@@ -139,7 +139,7 @@ public partial class cESM : BaseDBOperator
             repCaseRepo.si(dataKey, rcId, ifAdd);
         }
 
-        foreach (ESRtTable tab in yq)
+        foreach (ESRtTable tab in curRtTables)
         {
             if (tab.Created)
             {
@@ -149,18 +149,18 @@ public partial class cESM : BaseDBOperator
 
         if (!string.IsNullOrEmpty(wiId))
         {
-            yo.ajo.Clear();
+            sharedRuleAgent.ajo.Clear();
             if (ifAdd)
             {
-                yo.ajo.Add(RulePubFunc.cst_SysVar_Starter, oper.UserName);
+                sharedRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_Starter, oper.UserName);
             }
             else
             {
-                yo.ajo.Add(RulePubFunc.cst_SysVar_Starter, yt.GetStarterName(rcId));
+                sharedRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_Starter, procInstRepo.GetStarterName(rcId));
             }
         }
 
-        string actionName = yo.alv(ym.afl, ResourceExternal.LoadResString(53135, "FinishFlow"));
+        string actionName = sharedRuleAgent.alv(lockAndHiddenInf.afl, ResourceExternal.LoadResString(53135, "FinishFlow"));
         if (actionName.Contains("<T"))
         {
             ThrowError("Error in cESM._CaseSave: " + ResourceExternal.ErrMsg(53136));
@@ -175,24 +175,24 @@ public partial class cESM : BaseDBOperator
             string prompt = saveResult.sPrompt;
             string openIds = saveResult.OpenIds;
             string newWiIds = saveResult.newNormalWiIds;
-            yt.gyx(oper, rcId, dataKey, wiId, ref ifSuspend, ref ifEnd, ref prompt, ref openIds, ref newWiIds, ifTmpSave, actionName, autoCommitType, false, false, extInfo, extParam, step, rtId);
+            procInstRepo.gyx(oper, rcId, dataKey, wiId, ref ifSuspend, ref ifEnd, ref prompt, ref openIds, ref newWiIds, ifTmpSave, actionName, autoCommitType, false, false, extInfo, extParam, step, rtId);
             saveResult.sPrompt = prompt;
             saveResult.OpenIds = openIds;
             saveResult.newNormalWiIds = newWiIds;
-            yv = CESEnum_IMesop.esopSubmitWi;
+            msgOp = CESEnum_IMesop.esopSubmitWi;
         }
 
         if (!ifTmpSave)
         {
             ExecRules(ref saveResult, rtId, rcId, dataKey, userId, step, routeId, false, true, false, ifAdd ? true : ifEnd, null, memo);
-            cTmpRepo repo = zn;
+            cTmpRepo repo = joinedTmpRepo;
             if (repo == null)
             {
                 repo = new cTmpRepo();
                 repo.JoinTrans(this);
             }
 
-            cTmp tmp = zm;
+            cTmp tmp = localTmp;
             if (tmp == null)
             {
                 tmp = repo.GetOne_Local(rtId, m_sLocalDbKey);
@@ -737,16 +737,16 @@ public partial class cESM : BaseDBOperator
 #endif
             }
 
-            PackDeletedRules(yr);
+            PackDeletedRules(rulesCache);
 
-            zj.AddDelCases(sRcIds);
+            casePicRepo.AddDelCases(sRcIds);
 
             if (CommitTrans(ref bInTrans))
             {
                 if (btmpData)
                 {
-                    zj.ApplyDelete();
-                    zj.EndBatch();
+                    casePicRepo.ApplyDelete();
+                    casePicRepo.EndBatch();
                 }
 
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
@@ -769,7 +769,7 @@ public partial class cESM : BaseDBOperator
             SetErr("Error in cESM.RepearWorkItem: " + e.Message);
             if (btmpData)
             {
-                zj.ClearBatch();
+                casePicRepo.ClearBatch();
             }
 
             return false;

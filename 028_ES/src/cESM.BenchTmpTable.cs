@@ -10,7 +10,7 @@ public partial class cESM : BaseDBOperator {
     private String GetHiddenFldIds(int tId, bool    hiddenByDefaultFlds = false, string firstWiIdToReactivate = "", string rtId = "")
         {
             //查询
-            BOTable rfs = yn.dhr("", true);
+            BOTable rfs = localDB.dhr("", true);
             rfs.Connect(localDba);
             rfs.SetFilter("TId", tId, "=", null, false);
             rfs.SetFilter("Hidden", 1, "=", null, false);
@@ -45,7 +45,7 @@ public partial class cESM : BaseDBOperator {
             string rtfIdsDefault = rfs.LinkFldValue("RtfId", "", ",");
             Pubfunc.f_setMinus(ref rtfIdsDefault, rtfIdsHidden, ',');
 
-            BOTable rtrs = yn.dhr("", true);
+            BOTable rtrs = localDB.dhr("", true);
             rtrs.SetFilter("RtId", rtId, "=", null, false);
             if (!rtrs.GetList(false, "RtfId", "", false, 0, false))
             {
@@ -161,7 +161,7 @@ public partial class cESM : BaseDBOperator {
         private void InitDictValues(string rtId, string kk, string rtfIds)
         {
             BOTable ht = null;
-            ht = yn.dhr("", true);
+            ht = localDB.dhr("", true);
             ht.SetFilter("RtId", rtId, "=", null, false);
             if (rtfIds != "*")
             {
@@ -173,9 +173,9 @@ public partial class cESM : BaseDBOperator {
                 ThrowError(ht.ErrInfo);
             }
             if (ht.RecordNum == 0) { return; }
-            BOTable ddDivTab = yn.GetLocalTable("case_dd");
+            BOTable ddDivTab = localDB.GetLocalTable("case_dd");
             ddDivTab.ClearValues();
-            BOTable rsDivTab = yn.GetLocalTable("case_dd_rf");
+            BOTable rsDivTab = localDB.GetLocalTable("case_dd_rf");
             rsDivTab.ClearValues();
             List<string> stdIdAndBaseTypes = new List<string>();
             int tempBaseType = 0;
@@ -217,7 +217,7 @@ public partial class cESM : BaseDBOperator {
                 ThrowError(rsDivTab.ErrInfo);
             }
             string stdIds = ht.LinkFldValue("StdId", "", ",");
-            BOTable bt = yn.dhr("", true);
+            BOTable bt = localDB.dhr("", true);
             bt.SetFilterIn("StdId", stdIds, false, ',');
             if (!bt.GetList(false, "StdId,StdName,BuiltInId,DsType,Expr,DtId", "", false, 0, false))
             {
@@ -292,7 +292,7 @@ public partial class cESM : BaseDBOperator {
                 if (rs.eof) return;
 
                 int i = -1;
-                BOTable table = yn.GetLocalTable("case_dd_v");
+                BOTable table = localDB.GetLocalTable("case_dd_v");
                 table.ClearValues();
                 string c2 = stdid + "_" + specialBaseType.ToString();
                 string txt = "";
@@ -328,7 +328,7 @@ public partial class cESM : BaseDBOperator {
         private void abp(string rtId, string kk)
         {
             BOTable bt = null;
-            bt = yn.dhr("", true);
+            bt = localDB.dhr("", true);
             bt.SetFilter("RtId", rtId, "=", null, false);
             bt.SetFilter("StdType", 12, "=", null, false);
             if (!bt.GetList(false, "RtfId,StdId", "", false, 0, false))
@@ -336,7 +336,7 @@ public partial class cESM : BaseDBOperator {
                 ThrowError(bt.ErrInfo);
             }
             if (bt.RecordNum == 0) { return; }
-            BOTable table = yn.GetLocalTable("case_formcontrol");
+            BOTable table = localDB.GetLocalTable("case_formcontrol");
             table.ClearValuesAndFilter();
             int stdId = 0;
             int record_num = 0;
@@ -353,14 +353,14 @@ public partial class cESM : BaseDBOperator {
                 ThrowError(table.ErrInfo);
             }
             string stdIds = bt.LinkFldValue("StdId", "", ",");
-            BOTable t_dd = yn.dhr("", true);
+            BOTable t_dd = localDB.dhr("", true);
             t_dd.SetFilterIn("StdId", stdIds, false, ',');
             if (!t_dd.GetList(false, "StdId,StdName,DsType,Expr,BuiltInId,DtId", "", false, 0, false))
             {
                 ThrowError(t_dd.ErrInfo);
             }
             if (t_dd.RecordNum == 0) { return; }
-            BOTable t_fc = yn.dhr("", true);
+            BOTable t_fc = localDB.dhr("", true);
             t_fc.SetFilterIn("StdId", stdIds, false, ',');
             if (!t_fc.GetList(false, "StdId,ControlType,MaxOfRow,SplitChar", "", false, 0, false))
             {
@@ -472,9 +472,9 @@ public partial class cESM : BaseDBOperator {
                 ClearErr();
                 bool bLocalDBExisted = false;
                 int iIneedState = 0;
-                yn.dhk(rtId, ref bLocalDBExisted, ref iIneedState, false);
+                localDB.dhk(rtId, ref bLocalDBExisted, ref iIneedState, false);
                 if (bLocalDBExisted)
-                    yn.dhl(rtId, iIneedState, bLocalDBExisted);
+                    localDB.dhl(rtId, iIneedState, bLocalDBExisted);
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(localDba);
                 CESType_FilterRtTable filter = new CESType_FilterRtTable();
@@ -560,7 +560,7 @@ public partial class cESM : BaseDBOperator {
             {
                 ClearErr();
                 bool bLocalDBExisted = false;
-                if (!yn.dhh(rtId, ref bLocalDBExisted)) { return false; }
+                if (!localDB.dhh(rtId, ref bLocalDBExisted)) { return false; }
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(localDba);
                 CESType_FilterRtTable filter = new CESType_FilterRtTable();
@@ -684,11 +684,11 @@ public partial class cESM : BaseDBOperator {
                 string tbname_fldname = "";
                 if (string.IsNullOrEmpty(fldsByBindChg))
                 {//未指定字段时，按rtId、tId取需自增的字段，已取过则直接使用
-                    if (ym.afi != rtId || ym.afo != tId)//没有获取过
+                    if (lockAndHiddenInf.afi != rtId || lockAndHiddenInf.afo != tId)//没有获取过
                     {
                         SetLockAndHiddenInf(rtId, tId);
                     }
-                    tbname_fldname = ym.afk;
+                    tbname_fldname = lockAndHiddenInf.afk;
                 }
                 else
                 {

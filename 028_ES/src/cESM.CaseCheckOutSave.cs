@@ -25,9 +25,9 @@ public partial class cESM : BaseDBOperator
         {
             return false;
         }
-        // The file is passed to zj.caz only when the template has an ES_TmpProp row with
+        // The file is passed to casePicRepo.caz only when the template has an ES_TmpProp row with
         // SaveFile=1 and IgnoreFile=0. Otherwise the method returns false and does not call it.
-        return zj.caz(key, ref file, option);
+        return casePicRepo.caz(key, ref file, option);
     }
 
     private void LoadCaseTables(string kk, string rtId, string rcId, string wiId = "", bool isImport = false, bool isDocParaEdit = false)
@@ -39,10 +39,10 @@ public partial class cESM : BaseDBOperator
             if (!item.Created)
             {
                 // Tables that are not created get no data copy. Only a simple one, outside an
-                // import, is handed to yn.dhq under its T{id} name.
+                // import, is handed to localDB.dhq under its T{id} name.
                 if (item.Style == CESEnum_TabStyle.simple && !isImport)
                 {
-                    yn.dhq($"T{item.Id}", kk, null);
+                    localDB.dhq($"T{item.Id}", kk, null);
                 }
             }
             else
@@ -429,9 +429,9 @@ public partial class cESM : BaseDBOperator
         }
         if (string.IsNullOrEmpty(wiId))
         {
-            return CheckOutCase(ref openTime, rcId, yj.UserId, yj.UserName, enableShareDoc, ignoreOpenState);
+            return CheckOutCase(ref openTime, rcId, curOperator.UserId, curOperator.UserName, enableShareDoc, ignoreOpenState);
         }
-        return CheckOutWorkItem(rcId, wiId, yj.UserId, yj.UserName, enableShareDoc);
+        return CheckOutWorkItem(rcId, wiId, curOperator.UserId, curOperator.UserName, enableShareDoc);
     }
 
     private bool CheckOutCase(ref DateTime openTime, string rcId, int userId, string userName, bool enableShareDoc, bool ignoreOpenState)
@@ -621,12 +621,12 @@ public partial class cESM : BaseDBOperator
         {
             ClearWordTmpDir();
             ClearErr();
-            int num2 = PerFormance.Count(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? yj.UserId : userId);
+            int num2 = PerFormance.Count(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? curOperator.UserId : userId);
             bool flag3 = !string.IsNullOrEmpty(wiId);
             ada();
             adb();
-            flag = zj.cak();
-            yq = GetRtTables(rtId);
+            flag = casePicRepo.cak();
+            curRtTables = GetRtTables(rtId);
             SetLockAndHiddenInf(rtId, wftId);
             bool isNormalSave = false;
             bool isStandSave = false;
@@ -641,13 +641,13 @@ public partial class cESM : BaseDBOperator
                 CreateCalFld(rtId, rcId, 0, true, null, true);
                 if (userId == 0)
                 {
-                    userId = yj.UserId;
+                    userId = curOperator.UserId;
                 }
                 ExecRules(rtId, rcId, kk, userId, 0, "", false, true, true, false, null, "");
             }
             if (!string.IsNullOrEmpty(formFile))
             {
-                zj.SaveRcFile_(rtId, rcId, formFile);
+                casePicRepo.SaveRcFile_(rtId, rcId, formFile);
             }
             cSaveResult = new cSaveResult();
             if (!SaveCase(kk, rtId, rcId, ref cSaveResult, isNewCase, wiId, wftId, wftName, temporary, userId, nextWfts, wiReadOnly, isNormalSave, isStandSave, isCasePromiseSave, false, "", formFile, Enum_AutoCommitType.None))
@@ -694,7 +694,7 @@ public partial class cESM : BaseDBOperator
                     eSLocationRepo.SaveCaseLocation(eSLocation, rcId, longitude, latitude);
                 }
             }
-            PackDeletedRules(yr);
+            PackDeletedRules(rulesCache);
             if (updStack != null)
             {
                 ESShareDocRepo eSShareDocRepo = new ESShareDocRepo();
@@ -707,13 +707,13 @@ public partial class cESM : BaseDBOperator
             // caller.
             if (!isCaxForm)
             {
-                // If the commit step fails after zj.cak began, zj.ClearBatch is called before returning
+                // If the commit step fails after casePicRepo.cak began, casePicRepo.ClearBatch is called before returning
                 // false.
                 if (!adu(ref flag2, kk))
                 {
                     if (flag)
                     {
-                        zj.ClearBatch();
+                        casePicRepo.ClearBatch();
                     }
                     return false;
                 }
@@ -723,14 +723,14 @@ public partial class cESM : BaseDBOperator
                 }
                 if (flag)
                 {
-                    zj.ApplyDelete();
-                    zj.EndBatch();
+                    casePicRepo.ApplyDelete();
+                    casePicRepo.EndBatch();
                 }
-                List<ESRtField> stdAutoIdFlds = yq.GetStdAutoIdFlds();
+                List<ESRtField> stdAutoIdFlds = curRtTables.GetStdAutoIdFlds();
                 eSStdAutoIdRepo.FreeUsed_(stdAutoIdFlds, rcId, flag3);
-                if (yv != 0)
+                if (msgOp != 0)
                 {
-                    cIMA.SendMsgNotify(st, yv);
+                    cIMA.SendMsgNotify(st, msgOp);
                 }
                 if (flag3 && adt())
                 {
@@ -747,7 +747,7 @@ public partial class cESM : BaseDBOperator
                     string text3 = "";
                     cESParams cESParams = new cESParams();
                     DBHelper.SetCol(ref cESParams, "kk", kk);
-                    foreach (ESRtTable item in yq)
+                    foreach (ESRtTable item in curRtTables)
                     {
                         if (!item.Created || !Pubfunc.f_itemExists($"T{item.Id}", cSaveResult.BigTableHasAutoId))
                         {
@@ -790,7 +790,7 @@ public partial class cESM : BaseDBOperator
             CesDebug.UnitTest_DEBUG("cESM.CaseSave ex:" + ex.ToString(), "ces_cax_log.txt");
             if (flag)
             {
-                zj.ClearBatch();
+                casePicRepo.ClearBatch();
             }
             RollbackTrans(ref flag2);
             return false;
@@ -814,13 +814,13 @@ public partial class cESM : BaseDBOperator
 
     private bool adt()
     {
-        // The result is true when za is null, or when both FWSyscode and FWUrl are set.
+        // The result is true when fwSetting is null, or when both FWSyscode and FWUrl are set.
         return
-            za == null
+            fwSetting == null
             ||
-            !string.IsNullOrEmpty(za.FWSyscode)
+            !string.IsNullOrEmpty(fwSetting.FWSyscode)
             &&
-            !string.IsNullOrEmpty(za.FWUrl);
+            !string.IsNullOrEmpty(fwSetting.FWUrl);
     }
 
     public bool CaseSaveCommitOutside(ref string wiIds, string kk)
@@ -844,14 +844,14 @@ public partial class cESM : BaseDBOperator
             {
                 aex(wiIds, wiIds);
             }
-            zj.ApplyDelete();
-            zj.EndBatch();
+            casePicRepo.ApplyDelete();
+            casePicRepo.EndBatch();
             return true;
         }
         catch (Exception ex)
         {
             SetErr("Error in cESM.CaseSave: " + ex.Message);
-            zj.ClearBatch();
+            casePicRepo.ClearBatch();
             return false;
         }
         finally

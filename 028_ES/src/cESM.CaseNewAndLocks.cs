@@ -219,10 +219,10 @@ using ESBasic;
 
                 BeginTrans(ref bTrans);
 
-                zj.cak();
+                casePicRepo.cak();
                 foreach (ESRtField f in picFlds)
                 {
-                    zj.AddDelCases(f, true);
+                    casePicRepo.AddDelCases(f, true);
                 }
 
                 ESDBIndexs idxs = new ESDBIndexs();
@@ -308,14 +308,14 @@ using ESBasic;
                     }
                 }
 
-                zj.EndBatch();
+                casePicRepo.EndBatch();
 
                 return bCommited;
             }
             catch (Exception ex)
             {
                 SetErr("Error in ESM.SaveFlds: " + ex.Message, CESEnum_ErrType.Customed, "");
-                zj.ClearBatch();
+                casePicRepo.ClearBatch();
                 return false;
             }
             finally
@@ -488,7 +488,7 @@ using ESBasic;
             {
                 if (userId == 0)
                 {
-                    userId = yj.UserId;
+                    userId = curOperator.UserId;
                 }
 
                 CESType_Operator oUser = GetOperator(userId);
@@ -523,7 +523,7 @@ using ESBasic;
                 cTmpRepo oTmpRepo = new cTmpRepo();
                 oTmpRepo.Connect(m_oConnState);
 
-                oTmpRepo.PrepareLocalTemplate(yn, rtId, ref downloadPath, ref fileName, ref msg, xlFileFormat, false);
+                oTmpRepo.PrepareLocalTemplate(localDB, rtId, ref downloadPath, ref fileName, ref msg, xlFileFormat, false);
 
                 if (m_oConnState.loginInfo.appNo == 2 && m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
@@ -575,16 +575,16 @@ using ESBasic;
 
                 InitLockAndHiddenInf(rtId, oUser.UserId, wftId, false);
 
-                if (!string.IsNullOrEmpty(ym.afj))
+                if (!string.IsNullOrEmpty(lockAndHiddenInf.afj))
                 {
                     //一定要在完成所有的数据拷贝后再执行计算器否则公式中对相关字段引用的值不对.
-                    FillAutoValuesAndDicts(rtId, kk, oUser.UserId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
+                    FillAutoValuesAndDicts(rtId, kk, oUser.UserId, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
                 abp(rtId, kk);
 
 
-                lockFlds = this.GetLockedFlds(rtId, ym.afj);
+                lockFlds = this.GetLockedFlds(rtId, lockAndHiddenInf.afj);
                 hiddenFlds = this.GetHiddenFlds(rtId, userId, wftId, onlyShowCompletedFlds, "", false, false, "");
 
 
@@ -630,9 +630,9 @@ using ESBasic;
         /// </summary>
         private CESType_Operator GetOperator(int userId = 0)
         {
-            if (userId == 0 || userId == yj.UserId && !string.IsNullOrEmpty(yj.UserName))
+            if (userId == 0 || userId == curOperator.UserId && !string.IsNullOrEmpty(curOperator.UserName))
             {
-                return yj;
+                return curOperator;
             }
 
             ESUser u = GetUser(userId);
@@ -650,9 +650,9 @@ using ESBasic;
 
         private ESUser GetUser(int userId)
         {
-            if (yl.ContainsId(userId))
+            if (userCache.ContainsId(userId))
             {
-                return yl.ItemById(userId);
+                return userCache.ItemById(userId);
             }
 
             ESUserRepo repo = new ESUserRepo();
@@ -663,7 +663,7 @@ using ESBasic;
                 ThrowError(repo.ErrInfo);
             }
 
-            yl.Add(u.Name, u, u.Id);
+            userCache.Add(u.Name, u, u.Id);
 
             return u;
         }
@@ -686,7 +686,7 @@ using ESBasic;
             ref int wftId, ref string wftName, cRcOperators person)
         {
             cProcInstRepo oRepo = new cProcInstRepo();
-            oRepo.JoinTrans(this, yn);
+            oRepo.JoinTrans(this, localDB);
             if (!oRepo.Start(rtId, rcId, ref wiId, ref piId, ref wftId, ref wftName, person))
             {
                 ThrowError(oRepo.ErrInfo);
@@ -712,7 +712,7 @@ using ESBasic;
             oRc.State = state;
 
 
-            cRepCaseRepo oRepo = zo;
+            cRepCaseRepo oRepo = joinedCaseRepo;
             if (oRepo == null)
             {
                 oRepo = new cRepCaseRepo();
@@ -755,32 +755,32 @@ using ESBasic;
         /// </summary>
         private void InitLockAndHiddenInf(string rtId, int userId, int wftId = 0, bool withBarcode = false)
         {
-            ym.afj = "";
-            ym.afk = "";
-            ym.afm = "";
-            ym.afl = "";
-            ym.afn = "";
-            ym.afi = rtId;
-            ym.afo = wftId;
+            lockAndHiddenInf.afj = "";
+            lockAndHiddenInf.afk = "";
+            lockAndHiddenInf.afm = "";
+            lockAndHiddenInf.afl = "";
+            lockAndHiddenInf.afn = "";
+            lockAndHiddenInf.afi = rtId;
+            lockAndHiddenInf.afo = wftId;
 
             if (wftId == 0)
             {
-                ym.afj = GetFldsHasAuth(rtId, userId);
+                lockAndHiddenInf.afj = GetFldsHasAuth(rtId, userId);
             }
             else
             {
-                ym.afj = GetFldsHasAuth(wftId);
+                lockAndHiddenInf.afj = GetFldsHasAuth(wftId);
             }
 
-            if (!string.IsNullOrEmpty(ym.afj))
+            if (!string.IsNullOrEmpty(lockAndHiddenInf.afj))
             {
-                ym.afk = GetFldsHasAutoIdBefSave(rtId, ym.afj, ref ym.afm);
-                ym.afp = GetFldsBase64(rtId, ym.afj);
+                lockAndHiddenInf.afk = GetFldsHasAutoIdBefSave(rtId, lockAndHiddenInf.afj, ref lockAndHiddenInf.afm);
+                lockAndHiddenInf.afp = GetFldsBase64(rtId, lockAndHiddenInf.afj);
             }
 
             if (withBarcode)
             {
-                ym.afn = GetFldsHasBarcodeBefSave(rtId);
+                lockAndHiddenInf.afn = GetFldsHasBarcodeBefSave(rtId);
             }
 
             SaveLockAndHiddenInf();
@@ -791,7 +791,7 @@ using ESBasic;
         /// </summary>
         private string GetFldsHasAuth(int wftId)
         {
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("TId", wftId);
             oBo.SetFilter("Editable", 1);
@@ -864,7 +864,7 @@ using ESBasic;
                 return "";
             }
 
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             if (fldsHasAuth != "*")
@@ -919,7 +919,7 @@ using ESBasic;
                 return "";
             }
 
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             if (fldsHasAuth != "*")
@@ -979,35 +979,35 @@ using ESBasic;
         /// </summary>
         private void SaveLockAndHiddenInf()
         {
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.Connect(localDba);
-            oBo.SetFilter("RtId", ym.afi);
+            oBo.SetFilter("RtId", lockAndHiddenInf.afi);
             if (!oBo.GetOne("IndexSpec"))
             {
                 ThrowError(oBo.ErrInfo);
             }
             if (oBo.RecordNum > 0)
             {
-                ym.afl = oBo.GetFldText("IndexSpec", 0);
+                lockAndHiddenInf.afl = oBo.GetFldText("IndexSpec", 0);
             }
 
-            oBo = yn.dhr("", true);
+            oBo = localDB.dhr("", true);
             oBo.JoinTrans(localDba);
-            oBo.SetFilter("RtId", ym.afi);
-            oBo.SetFilter("TId", ym.afo);
+            oBo.SetFilter("RtId", lockAndHiddenInf.afi);
+            oBo.SetFilter("TId", lockAndHiddenInf.afo);
             if (!oBo.Delete(true))
             {
                 ThrowError(oBo.ErrInfo);
             }
 
-            oBo.SetFldValue("RtId", ym.afi, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("FldsHasAuth", ym.afj, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("fldsHasAutoIdBefsave", ym.afk, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("fldIdsHasAutoIdBeforesave", ym.afm, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("FldsHasBarcodeBefSave", ym.afn, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("IndexSpec", ym.afl, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("TId", ym.afo, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("FldsBase64", ym.afp, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("RtId", lockAndHiddenInf.afi, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("FldsHasAuth", lockAndHiddenInf.afj, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("fldsHasAutoIdBefsave", lockAndHiddenInf.afk, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("fldIdsHasAutoIdBeforesave", lockAndHiddenInf.afm, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("FldsHasBarcodeBefSave", lockAndHiddenInf.afn, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("IndexSpec", lockAndHiddenInf.afl, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("TId", lockAndHiddenInf.afo, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("FldsBase64", lockAndHiddenInf.afp, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
             if (!oBo.Add2DB(-1, "", true, -1, false, true))
             {
                 ThrowError(oBo.ErrInfo);
@@ -1019,9 +1019,9 @@ using ESBasic;
         /// </summary>
         private void SetLockAndHiddenInf(string rtId, int wftId)
         {
-            if (ym.afi == rtId && ym.afo == wftId) return;
+            if (lockAndHiddenInf.afi == rtId && lockAndHiddenInf.afo == wftId) return;
 
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.ClearValuesAndFilter();
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilter("TId", wftId);
@@ -1030,14 +1030,14 @@ using ESBasic;
                 ThrowError(oBo.ErrInfo);
             }
 
-            ym.afi = oBo.GetFldText("RtId");
-            ym.afj = oBo.GetFldText("FldsHasAuth");
-            ym.afk = oBo.GetFldText("fldsHasAutoIdBefsave");
-            ym.afm = oBo.GetFldText("fldIdsHasAutoIdBeforesave");
-            ym.afl = oBo.GetFldText("IndexSpec");
-            ym.afn = oBo.GetFldText("FldsHasBarcodeBefSave");
-            ym.afo = oBo.GetFldValue<int>("TId");
-            ym.afp = oBo.GetFldText("FldsBase64");
+            lockAndHiddenInf.afi = oBo.GetFldText("RtId");
+            lockAndHiddenInf.afj = oBo.GetFldText("FldsHasAuth");
+            lockAndHiddenInf.afk = oBo.GetFldText("fldsHasAutoIdBefsave");
+            lockAndHiddenInf.afm = oBo.GetFldText("fldIdsHasAutoIdBeforesave");
+            lockAndHiddenInf.afl = oBo.GetFldText("IndexSpec");
+            lockAndHiddenInf.afn = oBo.GetFldText("FldsHasBarcodeBefSave");
+            lockAndHiddenInf.afo = oBo.GetFldValue<int>("TId");
+            lockAndHiddenInf.afp = oBo.GetFldText("FldsBase64");
         }
 
 
@@ -1049,7 +1049,7 @@ using ESBasic;
         /// <returns></returns>
         private string GetLockedFlds(string rtId, string fldsHasAuth)
         {
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilter("Locked", 1);
@@ -1120,7 +1120,7 @@ using ESBasic;
                 return "";
             }
 
-            BOTable oBo = yn.dhr("", true);
+            BOTable oBo = localDB.dhr("", true);
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilterIn("RtfId", rtf_str, false, ',');
             if (!oBo.GetList(false, "RttId,RtfId", "RttId"))

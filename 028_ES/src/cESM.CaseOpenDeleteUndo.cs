@@ -11,7 +11,7 @@ using CLDBCommon;
     {
         private void ResetMsgOp()
         {
-            this.yv=CESEnum_IMesop.esopNone; 
+            this.msgOp=CESEnum_IMesop.esopNone; 
         }
 
         /// <summary>
@@ -97,7 +97,7 @@ using CLDBCommon;
                     // Ids already in DelRcIds are skipped, whether they repeat within this list or
                     // were deleted earlier through this object. The id is appended before any
                     // delete work, so a repeat later in the list is skipped too.
-                    if (Pubfunc.f_itemExists(gj, this.zi.DelRcIds, ","))
+                    if (Pubfunc.f_itemExists(gj, this.delState.DelRcIds, ","))
                     {
                         continue;
                     }
@@ -115,11 +115,11 @@ using CLDBCommon;
                     {
                         ThrowError(24302, fz);
                     }
-                    Pubfunc.f_appItemToList(gj, ref this.zi.DelRcIds, ",", false);
+                    Pubfunc.f_appItemToList(gj, ref this.delState.DelRcIds, ",", false);
                     string trace6 = "";
                     Enum_DataIn trace7 = Enum_DataIn.eDataInServerDB;
                     // The last argument is false only for the first id in the list.
-                    ExecRules(ref gg, cls, rtId, gj, ref ft, trace6, this.yj.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
+                    ExecRules(ref gg, cls, rtId, gj, ref ft, trace6, this.curOperator.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
                     // ReSaveRcIds from each record are merged into the caller's result across the
                     // whole batch.
                     Pubfunc.f_appItemToList(gg.ReSaveRcIds, ref result.ReSaveRcIds, ",", false);
@@ -150,12 +150,12 @@ using CLDBCommon;
 
                     this.InsertSyncQueue(CESEnum_SyncQueueOp.Del, st.db, rtId, gj, "", "", "", false, 0, "");
                 }
-                // Rule packaging and the zj batch are skipped when inTrans is set.
+                // Rule packaging and the casePicRepo batch are skipped when inTrans is set.
                 if (!inTrans)
                 {
                     this.PackDeletedRules(cls);
 
-                    zj.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
+                    casePicRepo.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
                 }
                 bool fh;
                 fh = this.CommitTrans(ref gc);
@@ -165,8 +165,8 @@ using CLDBCommon;
                     // the finally block clears the batch.
                     if (fh)
                     {
-                        zj.ApplyDelete();
-                        zj.EndBatch();
+                        casePicRepo.ApplyDelete();
+                        casePicRepo.EndBatch();
                     }
                 }
 
@@ -181,7 +181,7 @@ using CLDBCommon;
             finally
             {
                 this.EndTrans(gc);
-                if (!inTrans) zj.ClearBatch();
+                if (!inTrans) casePicRepo.ClearBatch();
             }
 
         }
@@ -224,7 +224,7 @@ using CLDBCommon;
                 for (int i = 0; i < id.Length; i++)
                 {
                     gj = id[i];
-                    if (Pubfunc.f_itemExists(gj, this.zi.DelRcIds, ","))
+                    if (Pubfunc.f_itemExists(gj, this.delState.DelRcIds, ","))
                     {
                         continue;
                     }
@@ -246,17 +246,17 @@ using CLDBCommon;
                     DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + ga, rtId, gj, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）
                     // The id is added after its rows are deleted but before the next id, so a
                     // duplicate in the list is deleted once.
-                    Pubfunc.f_appItemToList(gj, ref this.zi.DelRcIds, ",", false);
+                    Pubfunc.f_appItemToList(gj, ref this.delState.DelRcIds, ",", false);
                 }
-                if (!inTrans) zj.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
+                if (!inTrans) casePicRepo.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
                 bool fh;
                 fh = this.CommitTrans(ref gc);
                 if (!inTrans)
                 {
                     if (fh)
                     {
-                        zj.ApplyDelete();
-                        zj.EndBatch();
+                        casePicRepo.ApplyDelete();
+                        casePicRepo.EndBatch();
                     }
                 }
                 return fh;
@@ -269,7 +269,7 @@ using CLDBCommon;
             finally
             {
                 this.EndTrans(gc);
-                if (!inTrans) zj.ClearBatch();
+                if (!inTrans) casePicRepo.ClearBatch();
             }
 
         }
@@ -404,9 +404,9 @@ using CLDBCommon;
             }
 
             if (cls.Count == 0) return;
-            // The shared agent yo is reused when present; otherwise a new agent is connected for
+            // The shared agent sharedRuleAgent is reused when present; otherwise a new agent is connected for
             // this call only.
-            cRuleAgent p = yo;
+            cRuleAgent p = sharedRuleAgent;
             if (p == null)
             {
                 p = new cRuleAgent();
@@ -431,12 +431,12 @@ using CLDBCommon;
             ClearErr();
             try
             {
-                yt.gyl();
-                // yr is packed once after the reversal, so it is cleared first to avoid packing
+                procInstRepo.gyl();
+                // rulesCache is packed once after the reversal, so it is cleared first to avoid packing
                 // rules left from an earlier call.
-                yr.Clear();
+                rulesCache.Clear();
                 ada();
-                // The return value decides whether the zj batch is applied on success and cleared
+                // The return value decides whether the casePicRepo batch is applied on success and cleared
                 // on failure.
                 singleStep = acz();
                 BeginTrans(ref flag);
@@ -465,17 +465,17 @@ using CLDBCommon;
                     delSmQSend(delWiIds, this.m_oDba);
                 }
 
-                this.PackDeletedRules(yr);
+                this.PackDeletedRules(rulesCache);
 
-                zj.AddDelCases(delRcIds, false, "", CESEnum_PicOrLink.none);
+                casePicRepo.AddDelCases(delRcIds, false, "", CESEnum_PicOrLink.none);
                 bool fh;
                 fh = this.CommitTrans(ref flag);
                 if (fh)
                 {
                     if (singleStep)
                     {
-                        zj.ApplyDelete();
-                        zj.EndBatch();
+                        casePicRepo.ApplyDelete();
+                        casePicRepo.EndBatch();
                     }
 
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
@@ -489,7 +489,7 @@ using CLDBCommon;
             {
                 SetErr("Error in cESM.Undo: " + e.Message, CESEnum_ErrType.Customed, "");
                 if (singleStep)
-                    zj.ClearBatch();
+                    casePicRepo.ClearBatch();
                 RollbackTrans(ref flag);
                 return false;
             }
@@ -518,8 +518,8 @@ using CLDBCommon;
             if (wiSet == null)
             {
                 wiSet = new cWorkItems();
-                lg= yt.CanUndo(wiId, ref wiSet);
-                if (checkExists && !lg) ThrowError(yt.ErrInfo);
+                lg= procInstRepo.CanUndo(wiId, ref wiSet);
+                if (checkExists && !lg) ThrowError(procInstRepo.ErrInfo);
             }
             cWorkItem wi = wiSet.Item(wiId);
             if (wi == null) return;
@@ -529,15 +529,15 @@ using CLDBCommon;
             string piTmpName = wi.TName;
             // Delete rules are loaded for the work item's template id.
             cRules li = GetCachedRules(rtId, 2.ToString(), piTmpId);
-            ExecRules(ref saveResult, li, rtId, rcId, ref delWiIds, propertyce, yj.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
+            ExecRules(ref saveResult, li, rtId, rcId, ref delWiIds, propertyce, curOperator.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
 
             //将缓存转储修改规则的计算表达式删除,保证下次签名生成时刷新生效
             CreateCalFld(rtId, rcId, piTmpId, false, null, true);
             // Removing the item updates wiSet, delWiIds and delRcIds for the caller; a failure
             // aborts the undo.
-            if (!yt.UndoWorkitem(wi, ref wiSet, ref delWiIds, ref delRcIds, oneStep))
+            if (!procInstRepo.UndoWorkitem(wi, ref wiSet, ref delWiIds, ref delRcIds, oneStep))
             {
-                ThrowError(yt.ErrInfo);
+                ThrowError(procInstRepo.ErrInfo);
             }
         }
 
@@ -553,7 +553,7 @@ using CLDBCommon;
         {
             string rcId;
             string rcIds = "";
-            cWorkItem startWi = yt.GetWorkItem(wiId);
+            cWorkItem startWi = procInstRepo.GetWorkItem(wiId);
             rcId = startWi.RcId;
             string piId = "";
             cWorkItemRepo wiRep = new cWorkItemRepo();
@@ -648,7 +648,7 @@ using CLDBCommon;
         /// <returns></returns>
         public bool NextStepsHasCom(string wiId)
         {
-            return yt.HasDoneWorkItem(wiId);
+            return procInstRepo.HasDoneWorkItem(wiId);
         }
 
 
@@ -765,10 +765,10 @@ using CLDBCommon;
             this.adb();
             ada();
             // A user id of 0 is refused unless authorization checks are turned off.
-            if ((!noCheckAuth) && this.yj.UserId == 0) ThrowError( 53168);
+            if ((!noCheckAuth) && this.curOperator.UserId == 0) ThrowError( 53168);
             // The counter started here is closed in the finally block with the record's rtId, so
             // it is closed on every exit after this line.
-            zk = PerFormance.Count(ref this.m_oConnState, this.m_oConnState.db, "", this.yj.UserId);
+            perfCounterId = PerFormance.Count(ref this.m_oConnState, this.m_oConnState.db, "", this.curOperator.UserId);
 
             bool ked = !string.IsNullOrEmpty(wiId);
             cRepCaseRepo rep = new cRepCaseRepo();
@@ -793,7 +793,7 @@ using CLDBCommon;
                 {
 
                     // Same pattern: 53114 for a read-only open, 53115 for an edit open.
-                    if (!wiRep.getCheckOutWi(wiId, this.yj.UserId, readOnly, ref wi)) ThrowError(53114 + (readOnly ? 0 : 1));
+                    if (!wiRep.getCheckOutWi(wiId, this.curOperator.UserId, readOnly, ref wi)) ThrowError(53114 + (readOnly ? 0 : 1));
                 }
                 else
                 {
@@ -863,13 +863,13 @@ using CLDBCommon;
                 // HasCaseAuth returns instead of the _wi query, and both are passed to
                 // cAuthDataForEdit below.
                 ked3 = true;
-                if (!am.CheckOpenAuth(ref kedTmp, rch.RtId, rcId, this.yj.UserId, readOnly, null))
+                if (!am.CheckOpenAuth(ref kedTmp, rch.RtId, rcId, this.curOperator.UserId, readOnly, null))
                     ThrowError(53112 + (readOnly ? 0 : 1));
             }
 
             // Another user's edit session blocks an edit open unless the work item is a read-only
             // task, or document sharing is enabled and the record's OpenMode is not 1.
-            if (!readOnly && rch.Opened == true && rch.OpenById != this.yj.UserId)
+            if (!readOnly && rch.Opened == true && rch.OpenById != this.curOperator.UserId)
             {
                 if (!ked || !wi.IfReadOnly)
                    {
@@ -903,22 +903,22 @@ using CLDBCommon;
                 string ky = "";
                 cTmpRepo rep2 = new cTmpRepo();
                 rep2.Connect(this.m_oConnState, "");
-                rep2.PrepareLocalTemplate(yn, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
-                yn.Close();
+                rep2.PrepareLocalTemplate(localDB, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
+                localDB.Close();
                 // An edit open loads edit authorization and locked fields; a read-only open loads
                 // all authorization data.
                 if (!readOnly)
                 {
-                    InitLockAndHiddenInf(kh, this.yj.UserId, result.wftId,true);
-                    result.lockFlds = GetLockedFlds(kh, this.ym.afj);
+                    InitLockAndHiddenInf(kh, this.curOperator.UserId, result.wftId,true);
+                    result.lockFlds = GetLockedFlds(kh, this.lockAndHiddenInf.afj);
                 }
                 else
                 {
-                    this.ym.afi = kh;
-                    this.ym.afp = GetFldsBase64(kh, "*");
+                    this.lockAndHiddenInf.afi = kh;
+                    this.lockAndHiddenInf.afp = GetFldsBase64(kh, "*");
                     this.SaveLockAndHiddenInf();
                 }
-                result.hideFlds = GetHiddenFlds(kh, this.yj.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
+                result.hideFlds = GetHiddenFlds(kh, this.curOperator.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
                 if (DBHelper.NeedDownLoadXlsFile(m_oConnState))
                 {
                     string jfilename = ki + "." + kt;
@@ -944,9 +944,9 @@ using CLDBCommon;
                 // found.
                 LoadCaseTables(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
-                if (!readOnly && !string.IsNullOrEmpty(ym.afj))
+                if (!readOnly && !string.IsNullOrEmpty(lockAndHiddenInf.afj))
                 {
-                    FillAutoValuesAndDicts(kh, ki, this.yj.UserId,ym.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    FillAutoValuesAndDicts(kh, ki, this.curOperator.UserId,lockAndHiddenInf.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
                 abp(result.rtId, result.kk);
 
@@ -954,8 +954,8 @@ using CLDBCommon;
                 // set. The link copy never passes forExport.
                 try
                 {
-                    this.zj.Db2Local_(CESEnum_PicOrLink.ePic, ki, rcId, localPath,"",getFile,result.withFile,false, forExport);
-                    this.zj.Db2Local_(CESEnum_PicOrLink.eLink, ki, rcId, localPath, "", getFile, result.withFile, false, false);
+                    this.casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, ki, rcId, localPath,"",getFile,result.withFile,false, forExport);
+                    this.casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, ki, rcId, localPath, "", getFile, result.withFile, false, false);
                 }
                 catch (Exception o)
                 {
@@ -978,7 +978,7 @@ using CLDBCommon;
 
                  if (ked) {
                     wiRep.JoinTrans(this);
-                    if (!wiRep.setWiOpened(wiId, this.yj.UserId))
+                    if (!wiRep.setWiOpened(wiId, this.curOperator.UserId))
                     {                        
                         this.ThrowError(wiRep.ErrDescription);
                     }
@@ -1002,7 +1002,7 @@ using CLDBCommon;
             finally  
             {
                 this.EndTrans(fa);
-                PerFormance.Count(ref m_oConnState, this.m_oConnState.db, zk, "", result.rtId);
+                PerFormance.Count(ref m_oConnState, this.m_oConnState.db, perfCounterId, "", result.rtId);
             }
         }
     }

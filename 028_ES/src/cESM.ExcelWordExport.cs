@@ -38,30 +38,30 @@ using CLDBCommon;
             BOTable recSrc = LoadTempTable(ruleId, recMatchTmp);
 
             string tmpStr = "";
-            // The template is loaded only when batchRuleCanPic is false; otherwise yn is used as
+            // The template is loaded only when batchRuleCanPic is false; otherwise localDB is used as
             // it already stands.
             if (!batchRuleCanPic)
             {
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(m_oConnState, "", "");
-                tmpRepo.PrepareLocalTemplate(yn, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
-                yn.dgs();
+                tmpRepo.PrepareLocalTemplate(localDB, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
+                localDB.dgs();
             }
-            yq = GetRtTables(destRtId);
+            curRtTables = GetRtTables(destRtId);
 
             cRuleNewCase krr;
-            // Rule definitions are cached in zd per rule id, so repeated calls for one rule read
+            // Rule definitions are cached in newCaseRuleCache per rule id, so repeated calls for one rule read
             // the repository once.
-            if (zd.ContainsKey(r.RuleId))
+            if (newCaseRuleCache.ContainsKey(r.RuleId))
             {
-                krr = zd[r.RuleId];
+                krr = newCaseRuleCache[r.RuleId];
             }
             else
             {
                 cRuleNewCaseRepo kk = new cRuleNewCaseRepo();
                 kk.Connect(m_oDba);
                 krr = kk.GetOne(r.RuleId, false);
-                zd.Add(r.RuleId, krr);
+                newCaseRuleCache.Add(r.RuleId, krr);
             }
 
             Dictionary<string, bf> kBfs = new Dictionary<string, bf>();
@@ -114,33 +114,33 @@ using CLDBCommon;
             string workers = "";
             bool isStartedFlow;
 
-            // Whether the destination has a workflow is cached per destination in zf, so later
+            // Whether the destination has a workflow is cached per destination in startedFlowCache, so later
             // calls skip the repository.
-            if (!zf.ContainsKey(destRtId))
+            if (!startedFlowCache.ContainsKey(destRtId))
             {
                 cWorkflowRepo aa = new cWorkflowRepo();
                 aa.Connect(m_oDba);
                 isStartedFlow = aa.HasWorkflow(destRtId, true);
-                zf.Add(destRtId, isStartedFlow);
+                startedFlowCache.Add(destRtId, isStartedFlow);
             }
             else
             {
-                isStartedFlow = zf[destRtId];
+                isStartedFlow = startedFlowCache[destRtId];
             }
 
             Boolean autoCommit = false;
 
             if (isStartedFlow)
             {
-                // HasWorkflowSender is cached per destination in zg. When it is true, autoCommit
+                // HasWorkflowSender is cached per destination in workflowSenderCache. When it is true, autoCommit
                 // is forced on; otherwise it is the inverse of the rule's AutoCommit flag.
-                if (!zg.ContainsKey(destRtId))
+                if (!workflowSenderCache.ContainsKey(destRtId))
                 {
                     cWorkflowRepo bb = new cWorkflowRepo();
                     bb.Connect(localDba);
-                    zg.Add(destRtId, bb.HasWorkflowSender(destRtId));
+                    workflowSenderCache.Add(destRtId, bb.HasWorkflowSender(destRtId));
                 }
-                autoCommit = (zg[destRtId] ? true : !krr.AutoCommit);
+                autoCommit = (workflowSenderCache[destRtId] ? true : !krr.AutoCommit);
 
                 // newWiIds and workerNames come back as comma lists positionally aligned with
                 // wiIds; the loop below depends on that alignment, e.g. the third reserved id
@@ -171,7 +171,7 @@ using CLDBCommon;
             // their values need the saved record ids.
             foreach (CESType_URuleFillRt kv1 in krr.FillManner)
             {
-                fld = yq.FindFld(kv1.RtfIdDest);
+                fld = curRtTables.FindFld(kv1.RtfIdDest);
                 if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
                 {
                     if (!isInclHyper && fld.BaseType == CESEnum_BaseType.esBaseTypePic)
@@ -202,7 +202,7 @@ using CLDBCommon;
             // group's operator and the modified count from the workflow step.
             InitLockAndHiddenInf(destRtId, sessionUserId, modified, false);
 
-            List<cy> linkDefs = GetFldStds(destRtId, ym.afj, false);
+            List<cy> linkDefs = GetFldStds(destRtId, lockAndHiddenInf.afj, false);
             bool hasLinkDefs = linkDefs.Count > 0;
 
             string rcId = "";
@@ -221,7 +221,7 @@ using CLDBCommon;
                 // group's sa1 here, not its own.
                 if (hasLinkDefs)
                 {
-                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.sa1, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
+                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.sa1, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
                 }
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.
@@ -242,7 +242,7 @@ using CLDBCommon;
             }
             // Marks reserved ids and created item ids as used only after every group has been
             // saved.
-            zh.MarkUsed(wiIds, newWiIds);
+            stdAutoIdRepo.MarkUsed(wiIds, newWiIds);
 
             // Without picture or link fields, there is nothing for the second pass to write.
             if (tags.Count == 0)
@@ -277,7 +277,7 @@ using CLDBCommon;
                 picLinks = new Dictionary<string, string>();
                 foreach (int rtId in tags.Keys)
                 {
-                    rt = yq.ItemById(rtId);
+                    rt = curRtTables.ItemById(rtId);
                     rtBo = rt.GetBOTable();
                     rtBo.Connect(localDba);
                     rtBo.ClearValuesAndFilter();
@@ -336,7 +336,7 @@ using CLDBCommon;
                                         }
                                         else
                                         {
-                                            zj.cbg(picOrLink, ref linkVal, fldVal, destRtId, refFile, tmpPath, false, rcId, fld.SheetId, fldId, row, col, 1);
+                                            casePicRepo.cbg(picOrLink, ref linkVal, fldVal, destRtId, refFile, tmpPath, false, rcId, fld.SheetId, fldId, row, col, 1);
                                         }
                                         if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                                         {
@@ -390,7 +390,7 @@ using CLDBCommon;
             bool rtsIsAttach = false;
             // When dhh returns false, nothing is written; when rtsIsAttach is set, each
             // destination table is first bound to localDba via ctr.
-            if (!yn.dhh(krr.RtIdDest, ref rtsIsAttach))
+            if (!localDB.dhh(krr.RtIdDest, ref rtsIsAttach))
             {
                 return;
             }

@@ -551,19 +551,19 @@ public partial class cESM : BaseDBOperator
         }
         // Sync settings are cached per db. A lookup error throws, while a missing setting only
         // skips the queue and is not cached.
-        ESSyncSetting setting = yz.Item(db);
+        ESSyncSetting setting = syncSettings.Item(db);
         if (setting == null)
         {
-            setting = yx.GetOne(db);
-            if (yx.ErrNumber != 0)
+            setting = syncSettingRepo.GetOne(db);
+            if (syncSettingRepo.ErrNumber != 0)
             {
-                ThrowError(yx.ErrInfo);
+                ThrowError(syncSettingRepo.ErrInfo);
             }
             if (setting == null)
             {
                 return;
             }
-            yz.Add(db, setting, setting.SyncId);
+            syncSettings.Add(db, setting, setting.SyncId);
         }
         if (!setting.UseSync)
         {
@@ -661,7 +661,7 @@ public partial class cESM : BaseDBOperator
         // server was skipped.
         if (queues.Count > 0)
         {
-            yw.Add(queues);
+            syncQueueRepo.Add(queues);
         }
     }
 
@@ -684,7 +684,7 @@ public partial class cESM : BaseDBOperator
         string id = Pubfunc.GetRndName();
         cTmpRepo repo = new cTmpRepo();
         repo.Connect(m_oConnState, "", "");
-        repo.PrepareLocalTemplate(yn, rtId);
+        repo.PrepareLocalTemplate(localDB, rtId);
         PrepareQueueData(id, rtId, rcId, wiId, wftId);
 
         string retm = "";
@@ -700,12 +700,12 @@ public partial class cESM : BaseDBOperator
         // The steps run in this order and end with a commit of localDba. A failed commit is raised with
         // localDba's own description.
         InitLockAndHiddenInf(rtId, 1, wftId, false);
-        yn.dgs();
+        localDB.dgs();
 
         LoadCaseTables(id, rtId, rcId, wiId, false, false);
 
-        zj.Db2Local_(CESEnum_PicOrLink.ePic, id, rcId, "", "", false, false);
-        zj.Db2Local_(CESEnum_PicOrLink.eLink, id, rcId, "", "", false, false);
+        casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, id, rcId, "", "", false, false);
+        casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, id, rcId, "", "", false, false);
 
         if (!this.localDba.CommitTrans())
         {
@@ -717,20 +717,20 @@ public partial class cESM : BaseDBOperator
     {
         try
         {
-            // Framework settings are loaded once and cached in za. If none exist, or any exception
+            // Framework settings are loaded once and cached in fwSetting. If none exist, or any exception
             // occurs, sysCode and url keep the values the caller passed in.
-            if (za == null)
+            if (fwSetting == null)
             {
                 ESSysSettingRepo repo = new ESSysSettingRepo();
                 repo.Connect(st, "", "");
-                za = repo.GetFW();
-                if (za == null)
+                fwSetting = repo.GetFW();
+                if (fwSetting == null)
                 {
                     return;
                 }
             }
-            sysCode = za.FWSyscode;
-            url = za.FWUrl;
+            sysCode = fwSetting.FWSyscode;
+            url = fwSetting.FWUrl;
 
         }
         catch { }

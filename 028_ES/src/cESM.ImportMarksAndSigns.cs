@@ -441,7 +441,7 @@ using System.Security.Cryptography;
             ClearErr();
             try
             {
-                yn.dgu(m_oConnState, m_sLocalDbKey);
+                localDB.dgu(m_oConnState, m_sLocalDbKey);
                 return true;
             }
             catch (Exception ex)
@@ -476,17 +476,17 @@ using System.Security.Cryptography;
 
         public void CloseLocalDB()
         {
-            if (yn == null) return;
-            yn.CloseLocalDB();
-            yn = null;
+            if (localDB == null) return;
+            localDB.CloseLocalDB();
+            localDB = null;
         }
         public void DumpDB(ref string dbFileName)
         {
-            if (yn == null) return;
+            if (localDB == null) return;
             // The dump always goes to the same file in the application base directory and replaces
             // any earlier dump. dbFileName is left unchanged when no local database is open.
             string strFile = AppDomain.CurrentDomain.BaseDirectory + @"LocalDB.db";
-            yn.CopyDBToFile(strFile);
+            localDB.CopyDBToFile(strFile);
             dbFileName = strFile;
         }
         #endregion        
@@ -515,7 +515,7 @@ using System.Security.Cryptography;
                     wiR.Connect(m_oConnState);
                     // The work item call may set ifReadOnly. Without a work item, the caller's
                     // value is used.
-                    if (!wiR.validWiOpen(wiId, yj.UserId, readOnly, enableShareDoc, ref ifReadOnly))
+                    if (!wiR.validWiOpen(wiId, curOperator.UserId, readOnly, enableShareDoc, ref ifReadOnly))
                     {
                         ThrowError(wiR.ErrInfo);
                     }
@@ -693,7 +693,7 @@ using System.Security.Cryptography;
             try
             {
                 // 如果模板与表格关系变了，需要重新生成模板的条码配置属性
-                if (ym.afi != rtId || ym.afo != tId)
+                if (lockAndHiddenInf.afi != rtId || lockAndHiddenInf.afo != tId)
                 {
                     SetLockAndHiddenInf(rtId, tId);
                 }

@@ -23,10 +23,10 @@ using ESCore;
 			this.ResetMsgOp();
 			// A zero user id on the instance is replaced by the caller's userId, so callers
 			// without a session must pass one.
-			bool flag2 = this.yj.UserId == 0;
+			bool flag2 = this.curOperator.UserId == 0;
 			if (flag2)
 			{
-				this.yj.UserId = userId;
+				this.curOperator.UserId = userId;
 			}
 			List<string> list = new List<string>();
 			bool result;
@@ -745,11 +745,11 @@ using ESCore;
 							}
 						}
 						this.InitLockAndHiddenInf(attribute, this.st.loginInfo.userId, num, false);
-						this.zn = new cTmpRepo();
-						this.zn.JoinTrans(this);
-						this.zm = this.zn.GetOne_Local(eSRtTable.RtId, this.m_sLocalDbKey);
-						this.zo = new cRepCaseRepo();
-						this.zo.JoinTrans(this);
+						this.joinedTmpRepo = new cTmpRepo();
+						this.joinedTmpRepo.JoinTrans(this);
+						this.localTmp = this.joinedTmpRepo.GetOne_Local(eSRtTable.RtId, this.m_sLocalDbKey);
+						this.joinedCaseRepo = new cRepCaseRepo();
+						this.joinedCaseRepo.JoinTrans(this);
 						bool flag58 = flag10;
 						if (flag58)
 						{
@@ -801,9 +801,9 @@ using ESCore;
 								}
 							}
 							bool flag63 = this.CommitTrans(ref flag);
-							if (this.yv != CESEnum_IMesop.esopNone)
+							if (this.msgOp != CESEnum_IMesop.esopNone)
 							{
-								cIMA.SendMsgNotify(this.st, this.yv);
+								cIMA.SendMsgNotify(this.st, this.msgOp);
 							}
 							bool flag64 = this.adt();
 							if (flag64)
@@ -866,13 +866,13 @@ using ESCore;
 		{
 			cTmpRepo cTmpRepo = new cTmpRepo();
 			cTmpRepo.Connect(this.m_oConnState, "", "");
-			cTmpRepo.PrepareLocalTemplate(this.yn, rtId);
+			cTmpRepo.PrepareLocalTemplate(this.localDB, rtId);
 			this.ada();
 			this.EnsureRuleAgent();
-			this.yn.dgs();
-			this.ym.afi = rtId;
+			this.localDB.dgs();
+			this.lockAndHiddenInf.afi = rtId;
 			this.SaveLockAndHiddenInf();
-			this.yq = this.GetRtTables(rtId);
+			this.curRtTables = this.GetRtTables(rtId);
 			string[] array = wiIds.Split(new char[]
 			{
 				','
@@ -901,7 +901,7 @@ using ESCore;
 				}
 				else
 				{
-					turnoverOpUid = this.yj.UserId;
+					turnoverOpUid = this.curOperator.UserId;
 				}
 				this.aeh(text2, rtId, text, oprc, turnoverOpUid, "", null);
 				this.SaveCase(text2, rtId, text, ref saveResult, skipCheckWorkFlowRights, oprc, wfRightsParam, "", skipCheckWorkFlowRights, turnoverOpUid, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
@@ -910,7 +910,7 @@ using ESCore;
 				Pubfunc.f_appItemToList(saveResult.newNormalWiIds, ref wiIds, ",", false);
 				Pubfunc.f_appItemToList(saveResult.ReSaveRcIds, ref ruleNewCaseRcIds, ",", false);
 			}
-			this.PackDeletedRules(this.yr);
+			this.PackDeletedRules(this.rulesCache);
 			// Data-writer work items are committed only when workflow rights were checked.
 			bool flag3 = !skipCheckWorkFlowRights && !this.CommitDataWriterWorkItems(ref wiIds, false, false, null);
 			if (flag3)
@@ -920,7 +920,7 @@ using ESCore;
 			BOTable bOTable = null;
 			// Empties the tables returned by abx for this template after all records are
 			// processed.
-			foreach (ESRtTable current in this.yq)
+			foreach (ESRtTable current in this.curRtTables)
 			{
 				bOTable = current.GetBOTable();
 				bOTable.Connect(this.localDba);

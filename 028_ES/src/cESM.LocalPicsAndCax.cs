@@ -72,7 +72,7 @@ using Newtonsoft.Json;
             EsBarcode.BarcodeHelper barCodeHelper = new EsBarcode.BarcodeHelper();
 
             int recNo, colNo, rn = 0, cn = 0;
-            BOTable tab = this.yn.dhr("case_pic", true);
+            BOTable tab = this.localDB.dhr("case_pic", true);
             int ii = 0;
             BOTable rsBll = rttOfFld.GetBOTable();
             rsBll.Connect(localDba);
@@ -326,7 +326,7 @@ using Newtonsoft.Json;
                 // No matching rows means nothing to update, which counts as success.
                 if (rs.eof) return true;
                 Int32 recNo = 0, colNo = 0, rn = 0, cn = 0;
-                BOTable tab = this.yn.dhr("case_pic", true);
+                BOTable tab = this.localDB.dhr("case_pic", true);
                 int ii = 0;
                 BOTable rsBll = rt.GetBOTable();
                 rsBll.Connect(localDba);
@@ -423,7 +423,7 @@ using Newtonsoft.Json;
                 if (rs.eof) return true;
 
                 Int32 recNo = 0, colNo = 0, rn = 0, cn = 0;
-                BOTable tab = this.yn.dhr("case_pic", true);
+                BOTable tab = this.localDB.dhr("case_pic", true);
                 BOTable rsBll = rt.GetBOTable();
                 rsBll.Connect(localDba);
                 while (!rs.eof)
@@ -550,9 +550,9 @@ using Newtonsoft.Json;
 
                 // A failed insert returns before CommitTrans, so nothing is committed. EndTrans in
                 // finally gets the flag as BeginTrans left it.
-                if (!this.zj.cbs(arrPl, picCount, linkCount))
+                if (!this.casePicRepo.cbs(arrPl, picCount, linkCount))
                 {
-                    SetErr(this.zj.ErrInfo);
+                    SetErr(this.casePicRepo.ErrInfo);
                     return false;
                 }
                 bool ret = CommitTrans(ref bToRollback);
@@ -576,7 +576,7 @@ using Newtonsoft.Json;
         /// </summary>
          public string GetSysPwd()
          {
-            return this.zj.cbl();
+            return this.casePicRepo.cbl();
          }
 
         /// <summary>
@@ -594,7 +594,7 @@ using Newtonsoft.Json;
             {
                 ClearErr();
                 // Errors come back as an empty path with the error set.
-                this.zj.cbr(kk, no, ref dir, isFromNo, false);
+                this.casePicRepo.cbr(kk, no, ref dir, isFromNo, false);
                 return dir;
             }
             catch (Exception e)

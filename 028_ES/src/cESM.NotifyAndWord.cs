@@ -75,9 +75,9 @@ public partial class cESM : BaseDBOperator
 
         // fw is passed by ref, and its NotifyId is read afterwards for the message body, so the
         // message must stay after Add.
-        if (!this.zb.Add(ref fw))
+        if (!this.fwRepo.Add(ref fw))
         {
-            this.ThrowError(this.zb.ErrInfo);
+            this.ThrowError(this.fwRepo.ErrInfo);
         }
         cMsgInfoNew esMsg = new cMsgInfoNew();
         esMsg.MsgInfo.ESop = CESEnum_IMesop.esopFw;
@@ -107,9 +107,9 @@ public partial class cESM : BaseDBOperator
         fw.DoneWis = updateAppId;
         fw.DeleteWis = todoWis;
         fw.SendState = CESEnum_FWSendState.Wait;
-        if (!this.zb.Add(ref fw))
+        if (!this.fwRepo.Add(ref fw))
         {
-            this.ThrowError(this.zb.ErrInfo);
+            this.ThrowError(this.fwRepo.ErrInfo);
         }
         cMsgInfoNew esMsg = new cMsgInfoNew();
         esMsg.MsgInfo.ESop = CESEnum_IMesop.esopFw;
@@ -119,11 +119,11 @@ public partial class cESM : BaseDBOperator
     public bool SendFWNotify()
     {
         this.ClearErr();
-        // Errors from zb are copied so callers read them from this object.
-        bool b = this.zb.Notify();
+        // Errors from fwRepo are copied so callers read them from this object.
+        bool b = this.fwRepo.Notify();
         if (!b)
         {
-            this.SetErr(this.zb.ErrInfo);
+            this.SetErr(this.fwRepo.ErrInfo);
         }
         return b;
 
@@ -161,19 +161,19 @@ public partial class cESM : BaseDBOperator
                 ESTmpWordRepo rep2 = new ESTmpWordRepo();
                 rep2.Connect(this.st, "", "");
 
-                rep2.CreateTmpData(this.yn, rtId);
+                rep2.CreateTmpData(this.localDB, rtId);
 
-                this.StartPagingInfo(rtId, ref rcId, ref this.yj, "", true);
+                this.StartPagingInfo(rtId, ref rcId, ref this.curOperator, "", true);
                 //为大事项赋值，避免因为附件数据文件需要大事项数据作为filter。造成赋值失败
-                var save1 = this.yq;
-                this.yq = rtts;
+                var save1 = this.curRtTables;
+                this.curRtTables = rtts;
                 bool hasPicLink = false;
                 bool hasFile = false;
                 bool hasNote = false;
                 this.FindPicLinkSpecialFlds(ref hasPicLink, ref hasFile, ref hasNote, true);
-                // Restored immediately, so only GetAutoStdId sees rtts through yq.
-                this.yq = save1;
-                BOTable picTable = this.yn.dhr("case_pic", true);
+                // Restored immediately, so only GetAutoStdId sees rtts through curRtTables.
+                this.curRtTables = save1;
+                BOTable picTable = this.localDB.dhr("case_pic", true);
                 picTable.Connect(this.localDba);
                 foreach (ESRtTable rtt in rtts)
                 {
@@ -276,7 +276,7 @@ public partial class cESM : BaseDBOperator
                     {
                         // Runs before DealStdId because it fills picRndName, which DealStdId
                         // receives.
-                        this.zj.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, "*", rtts, ref picRndName, true, false, true);
+                        this.casePicRepo.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, "*", rtts, ref picRndName, true, false, true);
                     }
 
                     foreach (ESRtTable rtt in rtts)
@@ -329,7 +329,7 @@ public partial class cESM : BaseDBOperator
             }
             ESTmpWordRepo rep2 = new ESTmpWordRepo();
             rep2.Connect(this.st, "", "");
-            rep2.CreateTmpData(this.yn, tmpWord.RtId);
+            rep2.CreateTmpData(this.localDB, tmpWord.RtId);
 
 
             CESType_FilterRtTable filter = new CESType_FilterRtTable();
@@ -348,7 +348,7 @@ public partial class cESM : BaseDBOperator
                 return true;
             }
             //必须清空写入的表，否则跨表的SQL，因数据问题结果可能会变。
-            this.yn.dgs();
+            this.localDB.dgs();
             IDBAccessor dba = new IDBAccessor();
 
             string exportType;
@@ -720,7 +720,7 @@ public partial class cESM : BaseDBOperator
 
     private void aez(string sub)
     {
-        this.yn.CopyDBToFile(AppDomain.CurrentDomain.BaseDirectory + sub);
+        this.localDB.CopyDBToFile(AppDomain.CurrentDomain.BaseDirectory + sub);
     }
 
     public void GetInitInfo(ref CESTypeConnState conn, string s,out string asisSer)
@@ -892,7 +892,7 @@ public partial class cESM : BaseDBOperator
                     }
                     else
                     {
-                        str = this.zj.ChangeSavePic(picstr);
+                        str = this.casePicRepo.ChangeSavePic(picstr);
                         verDict.Add(picstr, str);
                     }
                     t.SetFldValue(fld, str, i);

@@ -13,7 +13,7 @@ public partial class cESM : BaseDBOperator
 		CheckAutonumBindSave();
 		cTmpRepo tmpRepo = new cTmpRepo();
 		tmpRepo.Connect(m_oConnState, "");
-		tmpRepo.DelTmpAndCheckAutonumRunningWithBaseId(yn, rtId);
+		tmpRepo.DelTmpAndCheckAutonumRunningWithBaseId(localDB, rtId);
 		string text = wiIds;
 		char[] separator = new char[1] { ',' };
 		string[] array = text.Split(separator);
@@ -31,12 +31,12 @@ public partial class cESM : BaseDBOperator
 		}
 		int tId = cWorkItem.TId;
 		string text3 = cWorkItem.TName;
-		CheckWfTemplateActionPerm(rtId, yj.UserId, tId);
+		CheckWfTemplateActionPerm(rtId, curOperator.UserId, tId);
 		// Required fields are checked only for items in the saved state or marked as first.
 		bool toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
-		yn.dgs();
-		yq = GetRtTablesAndRtfs(rtId);
-		List<cy> querySets = GetQuerySetForSearch(rtId, ym.QuerySetSearch, true);
+		localDB.dgs();
+		curRtTables = GetRtTablesAndRtfs(rtId);
+		List<cy> querySets = GetQuerySetForSearch(rtId, lockAndHiddenInf.QuerySetSearch, true);
 		Dictionary<int, string> dictionary = new Dictionary<int, string>();
 		if (!string.IsNullOrEmpty(datas))
 		{
@@ -86,7 +86,7 @@ public partial class cESM : BaseDBOperator
 		string newIdText = "";
 		// Submitted values are written and committed here in their own transaction on localDba. They
 		// stay written even if a later item fails and the per-item work rolls back.
-		SaveTableDatas(array2, array, rtId, yj.UserId, dictionary, querySets, toCheckRequired);
+		SaveTableDatas(array2, array, rtId, curOperator.UserId, dictionary, querySets, toCheckRequired);
 		// IDs are generated and query rules run for every item before any per-item transaction is
 		// opened.
 		for (int i = 0; i < array.Length; i++)
@@ -96,14 +96,14 @@ public partial class cESM : BaseDBOperator
 			name = array2[i];
 			foreach (cy cs in querySets)
 			{
-				ESRtTable rtTable = yq.ItemById(cs.clr);
+				ESRtTable rtTable = curRtTables.ItemById(cs.clr);
 				ESRtField rtField = rtTable.Fields.ItemById(cs.cls);
 				if (NewIdNeedsToAdd(passing_stdIds, name, passing_stdName, cs))
 				{
-					GenerateNewId(passing_stdIds, rtId, name, passing_stdName, rtTable, rtField, yq, ref newIdText, false, 0, null);
+					GenerateNewId(passing_stdIds, rtId, name, passing_stdName, rtTable, rtField, curRtTables, ref newIdText, false, 0, null);
 				}
 			}
-			RunQryRule(rules, rtId, name, cWorkItem.TName, yj.UserId, passing_stdIds, yo);
+			RunQryRule(rules, rtId, name, cWorkItem.TName, curOperator.UserId, passing_stdIds, sharedRuleAgent);
 		}
 		bool flag = false;
 		bool flag2 = true;
@@ -121,7 +121,7 @@ public partial class cESM : BaseDBOperator
 				// committed. The finally block still ends the transaction and drops the temp
 				// tables.
 				BeginTrans(ref flag);
-				if (!DealWItem(passing_stdIds, rtId, name, ref result, false, text5, tId, text3, false, yj.UserId))
+				if (!DealWItem(passing_stdIds, rtId, name, ref result, false, text5, tId, text3, false, curOperator.UserId))
 				{
 					return false;
 				}
@@ -141,14 +141,14 @@ public partial class cESM : BaseDBOperator
 				flag2 = CommitTrans(ref flag);
 			}
 			BeginTrans(ref flag);
-			SaveDict2Att(yr);
+			SaveDict2Att(rulesCache);
 			CommitTrans(ref flag);
 			// wiIds is passed by ref. The list this call leaves behind is the one used for the
 			// attachment save below.
 			flag2 = CommitDataWriterWorkItems(ref wiIds, false);
-			if (yv != 0)
+			if (msgOp != 0)
 			{
-				cIMA.SendMsgNotify(st, yv);
+				cIMA.SendMsgNotify(st, msgOp);
 			}
 			if (NeedSaveAttDictFiles2Att())
 			{
@@ -171,7 +171,7 @@ public partial class cESM : BaseDBOperator
 				cESParams.Clear();
 				// Temp tables are named "T" plus the table id. Errors while dropping them are
 				// swallowed, so they cannot replace the result already returned.
-				foreach (ESRtTable rt in yq)
+				foreach (ESRtTable rt in curRtTables)
 				{
 					localDba.DeleteTable("T" + rt.Id, cESParams);
 				}
@@ -253,7 +253,7 @@ public partial class cESM : BaseDBOperator
 		BOTable bOTable2 = new BOTable();
 		ESRtField fld;
 		ESRtField fld2;
-		ESRtTable rtById = yq.ItemById(cs.clr);
+		ESRtTable rtById = curRtTables.ItemById(cs.clr);
 		bOTable2.Connect(localDba);
 		string text = "T" + cs.clr;
 		// When cly is 4 the temp table carries a suffix, e.g. clr 3 and clx 7 give "T3_7" instead
@@ -376,8 +376,8 @@ public partial class cESM : BaseDBOperator
 			// The entry itself is passed as the last argument only when required fields are being
 			// checked; otherwise it is an empty string.
 			ClearPic(text, rtIds, iD, (toCheckRequired ? passing_stdIds[i] : ""));
-			zj.Db2Local_(CESEnum_PicOrLink.ePic, text, iD);
-			zj.Db2Local_(CESEnum_PicOrLink.eLink, text, iD);
+			casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, text, iD);
+			casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, text, iD);
 			if (passingDictEsence == null || passingDictEsence.Count == 0)
 			{
 				continue;
@@ -389,7 +389,7 @@ public partial class cESM : BaseDBOperator
 			foreach (int key in passingDictEsence.Keys)
 			{
 				value = passingDictEsence[key];
-				eSRtField = yq.FindFld(key);
+				eSRtField = curRtTables.FindFld(key);
 				if (eSRtField == null)
 				{
 					// An Id in the XML that is not a field of the loaded tables aborts the save.
@@ -407,7 +407,7 @@ public partial class cESM : BaseDBOperator
 		localDba.CommitTrans();
 		if (toSearchClsLn == null)
 		{
-			toSearchClsLn = GetQuerySetForSearch(rtIds, ym.QuerySetSearch, false);
+			toSearchClsLn = GetQuerySetForSearch(rtIds, lockAndHiddenInf.QuerySetSearch, false);
 		}
 		if (passingDictEsence != null)
 		{
@@ -426,7 +426,7 @@ public partial class cESM : BaseDBOperator
 		string text2 = "";
 		// The search settings are built in a second transaction, and only when a search query set
 		// is configured.
-		if (!string.IsNullOrEmpty(ym.QuerySetSearch))
+		if (!string.IsNullOrEmpty(lockAndHiddenInf.QuerySetSearch))
 		{
 			localDba.BeginTrans();
 			for (int i = 0; i < passing_stdIds.Length; i++)
@@ -434,7 +434,7 @@ public partial class cESM : BaseDBOperator
 				string text3 = passing_wiIds[i];
 				string text4 = passing_stdIds[i];
 				string stdId = text4;
-				GenerateDataSearchSetting(rtIds, stdId, saveUserId, ym.QuerySetSearch, m_oConnState.loginInfo.sesId, text3, ref text2, text4, toSearchClsLn);
+				GenerateDataSearchSetting(rtIds, stdId, saveUserId, lockAndHiddenInf.QuerySetSearch, m_oConnState.loginInfo.sesId, text3, ref text2, text4, toSearchClsLn);
 			}
 			localDba.CommitTrans();
 		}
@@ -444,7 +444,7 @@ public partial class cESM : BaseDBOperator
 	{
 		if (toSearchClsLn == null)
 		{
-			toSearchClsLn = GetQuerySetForSearch(rtId, ym.QuerySetSearch, false);
+			toSearchClsLn = GetQuerySetForSearch(rtId, lockAndHiddenInf.QuerySetSearch, false);
 		}
 		ClearPic(stdId, rtId, wiId, (toCheckRequired ? wiIds : ""));
 		if (passingDictEsence != null && passingDictEsence.Count > 0)
@@ -456,7 +456,7 @@ public partial class cESM : BaseDBOperator
 			foreach (int key in passingDictEsence.Keys)
 			{
 				value = passingDictEsence[key];
-				eSRtField = yq.FindFld(key);
+				eSRtField = curRtTables.FindFld(key);
 				if (eSRtField == null)
 				{
 					ThrowError($"There is no field with rtfId of {key} on template {rtId}");
@@ -479,15 +479,15 @@ public partial class cESM : BaseDBOperator
 			}
 		}
 		string text = "";
-		if (!string.IsNullOrEmpty(ym.QuerySetSearch))
+		if (!string.IsNullOrEmpty(lockAndHiddenInf.QuerySetSearch))
 		{
-			GenerateDataSearchSetting(rtId, stdId, saveUserId, ym.QuerySetSearch, m_oConnState.loginInfo.sesId, wiId, ref text, wiIds, toSearchClsLn);
+			GenerateDataSearchSetting(rtId, stdId, saveUserId, lockAndHiddenInf.QuerySetSearch, m_oConnState.loginInfo.sesId, wiId, ref text, wiIds, toSearchClsLn);
 		}
 		// Picture and link copies are skipped for ids that start with "rc".
 		if (!stdId.StartsWith("rc"))
 		{
-			zj.Db2Local_(CESEnum_PicOrLink.ePic, stdId, wiId);
-			zj.Db2Local_(CESEnum_PicOrLink.eLink, stdId, wiId);
+			casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, stdId, wiId);
+			casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, stdId, wiId);
 		}
 	}
 

@@ -16,17 +16,17 @@ public partial class cESM : BaseDBOperator {
 		// The temporary repository is filled from the union ID before the merge templates are
 		// resolved.
 		dbTmp1.Connect(m_oConnState, "", "");
-		dbTmp1.PrepareLocalTemplate(yn, sUnionId_);
+		dbTmp1.PrepareLocalTemplate(localDB, sUnionId_);
 		ada();
 		EnsureRuleAgent();
-		yn.dgs();
-		ym.afi = sUnionId_;
+		localDB.dgs();
+		lockAndHiddenInf.afi = sUnionId_;
 		SaveLockAndHiddenInf();
 		//取得联增数据所属的模板
-		yq = GetRtTables(sUnionId_);
+		curRtTables = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
-		List<cy> tRts = GetFldStds(sUnionId_, ym.afj, false);
+		List<cy> tRts = GetFldStds(sUnionId_, lockAndHiddenInf.afj, false);
 		//为每条报告添加联增数据
 		string sRcIdsCompare = rcIdsCompare;
 		string[] aRcIdsCompare = sRcIdsCompare.Split(',');
@@ -44,7 +44,7 @@ public partial class cESM : BaseDBOperator {
 			if ((sciOpUsers.Count > 0) && sciOpUsers.ContainsKey(sCurRcid)) {
 				iId = sciOpUsers.Item(sCurRcid).opUser.UserId;
 			} else {
-				iId = yj.UserId;
+				iId = curOperator.UserId;
 			}
 
 			//添加记录到临时表
@@ -58,11 +58,11 @@ public partial class cESM : BaseDBOperator {
 		}
 
 		//清除引用单元格中的规则
-		PackDeletedRules(yr);
+		PackDeletedRules(rulesCache);
 
 		BOTable btbs = null;
 		// After merging, the stored rows of the union's own templates are deleted.
-		foreach (ESRtTable rtt in yq) {
+		foreach (ESRtTable rtt in curRtTables) {
 			btbs = rtt.GetBOTable();
 			btbs.Connect(localDba);
 			btbs.Delete(true, 0, -1);
@@ -160,14 +160,14 @@ public partial class cESM : BaseDBOperator {
 			string rcIds = oRepCase.GetRcIds(rtId);
 			// The picture/link cleanup is queued inside the transaction, and cbp/cai run only
 			// after a successful commit; caj in finally runs on every path.
-			zj.cak();
-			zj.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
+			casePicRepo.cak();
+			casePicRepo.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
 
 			bool committrans = CommitTrans(ref result);
 			//提交事务成功
 			if (committrans) {
-				zj.ApplyDelete();
-				zj.EndBatch();
+				casePicRepo.ApplyDelete();
+				casePicRepo.EndBatch();
 			}
 			return committrans;
 		} catch (Exception e) {
@@ -176,7 +176,7 @@ public partial class cESM : BaseDBOperator {
 			return false;
 		} finally {
 			this.EndTrans(result);
-			zj.ClearBatch();
+			casePicRepo.ClearBatch();
 		}
 	}
 
@@ -189,7 +189,7 @@ public partial class cESM : BaseDBOperator {
 	public bool GetRcIdsExsitsLinkAndPic(string rtId, ref string rcIds) {
 		try {
 			this.ClearErr();
-			rcIds = this.zj.cbh(rtId);
+			rcIds = this.casePicRepo.cbh(rtId);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.GetRcIdsExsitsLinkAndPic: " + e.Message, CESEnum_ErrType.Customed, "");
 			return false;
@@ -207,7 +207,7 @@ public partial class cESM : BaseDBOperator {
 	public bool GetRcIdsExsitsLinkAndPicInNFS(string rtId, ref string rcIds) {
 		try {
 			this.ClearErr();
-			rcIds = this.zj.cbh(rtId);
+			rcIds = this.casePicRepo.cbh(rtId);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.GetRcIdsExsitsLinkAndPicInNFS: " + e.Message, CESEnum_ErrType.Customed, "");
 			return false;
@@ -268,8 +268,8 @@ public partial class cESM : BaseDBOperator {
 	public string picToLocal(string no, int picOrLink = 1) {
 		this.ClearErr();
 		string gs = "";
-		if (!this.zj.cbj((CESEnum_PicOrLink)picOrLink, no, ref gs)) {
-			this.SetErr(this.zj.ErrInfo);
+		if (!this.casePicRepo.cbj((CESEnum_PicOrLink)picOrLink, no, ref gs)) {
+			this.SetErr(this.casePicRepo.ErrInfo);
 			return "";
 		}
 
@@ -280,7 +280,7 @@ public partial class cESM : BaseDBOperator {
 		ClearErr();
 		try {
 			string gs2 = "";
-			zj.cbd(kk, rcId, no, ref gs2, fromNo);
+			casePicRepo.cbd(kk, rcId, no, ref gs2, fromNo);
 
 			return gs2;
 		} catch (Exception e) {
@@ -294,13 +294,13 @@ public partial class cESM : BaseDBOperator {
 	/// </summary>
 	public bool SavePicOrLinkToNFS(string rtId, string rcId) {
 		this.ClearErr();
-		if (!this.zj.cbm(rtId, rcId, true)) {
-			this.SetErr(this.zj.ErrInfo);
+		if (!this.casePicRepo.cbm(rtId, rcId, true)) {
+			this.SetErr(this.casePicRepo.ErrInfo);
 			return false;
 		}
 
-		if (!this.zj.cbm(rtId, rcId, false)) {
-			this.SetErr(this.zj.ErrInfo);
+		if (!this.casePicRepo.cbm(rtId, rcId, false)) {
+			this.SetErr(this.casePicRepo.ErrInfo);
 			return false;
 		}
 
@@ -311,23 +311,23 @@ public partial class cESM : BaseDBOperator {
 	/// cak and EndBatch bracket both passes, and EndBatch runs even when a pass fails or throws.
 	/// </summary>
 	public bool SavePicOrLinkToDB(string rtId, string rcId) {
-		this.zj.cak();
+		this.casePicRepo.cak();
 		this.ClearErr();
 		try {
-			if (!this.zj.cbn(rtId, rcId, true)) {
-				this.SetErr(this.zj.ErrInfo);
+			if (!this.casePicRepo.cbn(rtId, rcId, true)) {
+				this.SetErr(this.casePicRepo.ErrInfo);
 				return false;
 			}
 
-			if (!this.zj.cbn(rtId, rcId, false)) {
-				this.SetErr(this.zj.ErrInfo);
+			if (!this.casePicRepo.cbn(rtId, rcId, false)) {
+				this.SetErr(this.casePicRepo.ErrInfo);
 				return false;
 			}
 		} catch (Exception e) {
 			this.SetErr(e);
 			return false;
 		} finally {
-			this.zj.EndBatch();
+			this.casePicRepo.EndBatch();
 		}
 		return true;
 	}

@@ -156,13 +156,13 @@ public partial class cESM : BaseDBOperator
                     field = destTable.Fields.ItemById(destFldId);
                     picOrLink = (field.BaseType == CESEnum_BaseType.esBaseTypePic) ? CESEnum_PicOrLink.ePic : CESEnum_PicOrLink.eLink;
                     // Without a cell reference the stored value becomes empty, and any source
-                    // value goes to zj.cap instead.
+                    // value goes to casePicRepo.cap instead.
                     if (string.IsNullOrEmpty(cellRef))
                     {
                         fillValue = "";
                         if (!string.IsNullOrEmpty(srcValue))
                         {
-                            zj.cap(picOrLink, rcId, srcValue);
+                            casePicRepo.cap(picOrLink, rcId, srcValue);
                         }
                     }
                     else
@@ -179,10 +179,10 @@ public partial class cESM : BaseDBOperator
                             continue;
                         }
                         // found is true when the fill expression names a field of a created table
-                        // as "Table.Field". Such fields are filled through zj.cbg; all others, or
+                        // as "Table.Field". Such fields are filled through casePicRepo.cbg; all others, or
                         // every field when forceCopy is set, go through CopyPicOrLink.
                         found = false;
-                        foreach (ESRtTable current in this.yq)
+                        foreach (ESRtTable current in this.curRtTables)
                         {
                             if (current.Created)
                             {
@@ -219,7 +219,7 @@ public partial class cESM : BaseDBOperator
                             }
                             else
                             {
-                                this.zj.cbg(picOrLink, ref fillValue, cellRef, rtId, destColLabel, prefix, hasTrans, rcId, sheetId, rtfId, rf, cf, 1);
+                                this.casePicRepo.cbg(picOrLink, ref fillValue, cellRef, rtId, destColLabel, prefix, hasTrans, rcId, sheetId, rtfId, rf, cf, 1);
                             }
                             if (field.BaseType == CESEnum_BaseType.esBaseTypePic)
                             {
@@ -258,13 +258,13 @@ public partial class cESM : BaseDBOperator
         sheetId = 0;
         rf = 0;
         cf = 0;
-        // The results are cached in ys under "rtId_fldId", for example "R5_12". Misses are not
+        // The results are cached in rtfInfoCache under "rtId_fldId", for example "R5_12". Misses are not
         // cached, so an absent mapping is queried again on each call.
         string cacheKey = string.Format("{0}_{1}", rtId, fldId);
         be rtfInfo = null;
-        if (this.ys.ContainsKey(cacheKey))
+        if (this.rtfInfoCache.ContainsKey(cacheKey))
         {
-            rtfInfo = this.ys[cacheKey];
+            rtfInfo = this.rtfInfoCache[cacheKey];
         }
         else
         {
@@ -295,7 +295,7 @@ public partial class cESM : BaseDBOperator
             rtfInfo.afw = bOTable.GetFldValue<int>("SheetId", 0, false);
             rtfInfo.afx = bOTable.GetFldValue<int>("Rf", 0, false);
             rtfInfo.afy = bOTable.GetFldValue<int>("Cf", 0, false);
-            this.ys.Add(cacheKey, rtfInfo);
+            this.rtfInfoCache.Add(cacheKey, rtfInfo);
         }
         rtfId = rtfInfo.afv;
         sheetId = rtfInfo.afw;

@@ -374,10 +374,10 @@ using System.Collections.Generic;
         {
             ada();
             adb();
-            int userId = yj.UserId;
-            yq = GetRtTables(rtId);
+            int userId = curOperator.UserId;
+            curRtTables = GetRtTables(rtId);
             EnsureRuleAgent();
-            yo.InitForApp(rtId, userId, rcId, kk, wftName, yq, null, true);
+            sharedRuleAgent.InitForApp(rtId, userId, rcId, kk, wftName, curRtTables, null, true);
             bool inTrans = false;
             bool hasPics = false;
             ClearErr();
@@ -393,14 +393,14 @@ using System.Collections.Generic;
                 // The key uses op 0, the same "<rtId>_<op>_<wftId>" format as GetCachedRules.
                 // Replacing the entry makes later lookups under this key return the given rules.
                 string ruleKey = string.Format("{0}_{1}_{2}", rtId, 0.ToString(), wftId);
-                if (yr.ContainsKey(ruleKey))
+                if (rulesCache.ContainsKey(ruleKey))
                 {
-                    yr.Remove(ruleKey);
+                    rulesCache.Remove(ruleKey);
                 }
-                yr.Add(ruleKey, rules);
+                rulesCache.Add(ruleKey, rules);
                 ExecRules(ref saveResult, rules, rtId, rcId, ref msg, kk, userId, wftId, wftName, true, false, Enum_DataIn.eDataInLocalDB, fileName, false);
                 // 更新缓存的规则
-                PackDeletedRules(yr);
+                PackDeletedRules(rulesCache);
                 // Output values are copied, work items committed and the server notified only
                 // after the transaction commits. A failed commit returns false with the outputs
                 // untouched.
@@ -418,18 +418,18 @@ using System.Collections.Generic;
                     // 通知规则应用到服务端
                     foreach (cRuleBase rule in rules)
                     {
-                        // The first message rule sets yv. Otherwise yv keeps whatever value it
+                        // The first message rule sets msgOp. Otherwise msgOp keeps whatever value it
                         // already had, and the notify below depends on it.
                         if (rule.RuleType == Enum_RuleType.eRuleMessage)
                         {
-                            yv = CESEnum_IMesop.esopRuleMessageApply;
+                            msgOp = CESEnum_IMesop.esopRuleMessageApply;
                             break;
                         }
                     }
-                    if (yv != CESEnum_IMesop.esopNone)
+                    if (msgOp != CESEnum_IMesop.esopNone)
                     {
                         // 同步消息到服务端
-                        cIMA.SendMsgNotify(st, yv);
+                        cIMA.SendMsgNotify(st, msgOp);
                     }
                     // 产生流转
                     if (adt())
@@ -440,9 +440,9 @@ using System.Collections.Generic;
                     if (hasPics)
                     {
                         // 上传图片
-                        zj.ApplyDelete();
+                        casePicRepo.ApplyDelete();
                         // 同步图片
-                        zj.EndBatch();
+                        casePicRepo.EndBatch();
                     }
                 }
                 return ok;
@@ -451,7 +451,7 @@ using System.Collections.Generic;
             {
                 // Any exception ends in false with the error recorded, and the finally block still
                 // ends the transaction that inTrans tracks.
-                zi.afs();
+                delState.afs();
                 SetErr("Error in cESM.ExecURules: " + ex.Message, CESEnum_ErrType.Customed, "");
                 return false;
             }
@@ -467,10 +467,10 @@ using System.Collections.Generic;
         /// </summary>
         private void EnsureRuleAgent()
         {
-            if (yo == null)
+            if (sharedRuleAgent == null)
             {
-                yo = new cRuleAgent();
-                yo.JoinTrans(this);
+                sharedRuleAgent = new cRuleAgent();
+                sharedRuleAgent.JoinTrans(this);
             }
         }
 
@@ -492,13 +492,13 @@ using System.Collections.Generic;
                 return;
             }
             EnsureRuleAgent();
-            cRuleAgent agent = yo;
+            cRuleAgent agent = sharedRuleAgent;
             // Without a case key, the tables are reloaded. A temporary key is generated and its
             // data prepared only when rules have execution conditions or special parameters that
             // need data.
             if (string.IsNullOrEmpty(kk))
             {
-                yq = GetRtTables(rtId);
+                curRtTables = GetRtTables(rtId);
             }
             if (string.IsNullOrEmpty(kk))
             {
@@ -585,17 +585,17 @@ using System.Collections.Generic;
                             if (rule.RuleType == Enum_RuleType.eRuleNewCase || rule.RuleType == Enum_RuleType.eRuleDelCase)
                             {
                                 // 重新创建运行期
-                                if (yq != null)
+                                if (curRtTables != null)
                                 {
-                                    yq = GetRtTables(rtId);
+                                    curRtTables = GetRtTables(rtId);
                                 }
-                                if (yq == null)
+                                if (curRtTables == null)
                                 {
                                     agent.InitForApp(rtId, userId, rcId, kk, wftName, null, null, true);
                                 }
                                 else
                                 {
-                                    agent.InitForApp(rtId, userId, rcId, kk, wftName, yq, null, true);
+                                    agent.InitForApp(rtId, userId, rcId, kk, wftName, curRtTables, null, true);
                                 }
                             }
                         }
@@ -695,11 +695,11 @@ using System.Collections.Generic;
             if (useGivenRules)
             {
                 execRules = rules;
-                if (yr.ContainsKey(cacheKey))
+                if (rulesCache.ContainsKey(cacheKey))
                 {
-                    yr.Remove(cacheKey);
+                    rulesCache.Remove(cacheKey);
                 }
-                yr.Add(cacheKey, execRules);
+                rulesCache.Add(cacheKey, execRules);
             }
             else
             {
@@ -720,7 +720,7 @@ using System.Collections.Generic;
             string tmp = "";
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(m_oConnState, "", "");
-            tmpRepo.PrepareLocalTemplate(yn, rule.RtIdDest, ref tmp, ref tmp, ref tmp, CESEnum_fileFormat.xls, true);
+            tmpRepo.PrepareLocalTemplate(localDB, rule.RtIdDest, ref tmp, ref tmp, ref tmp, CESEnum_fileFormat.xls, true);
             string caseIds = "";
             string childIds = "";
             while (!rs.eof)
@@ -763,16 +763,16 @@ using System.Collections.Generic;
         /// <summary>获取表单的运行期数据表，已缓存的直接返回</summary>
         private ESRtTables GetRtTables(string rtId)
         {
-            // yp is keyed only by rtId and is shared with GetWordRtTables, so whichever method
+            // rtTablesCache is keyed only by rtId and is shared with GetWordRtTables, so whichever method
             // loads an rtId first decides what both return.
-            if (yp.ContainsKey(rtId))
+            if (rtTablesCache.ContainsKey(rtId))
             {
-                return yp[rtId];
+                return rtTablesCache[rtId];
             }
-            if (!yn.dgv(rtId))
+            if (!localDB.dgv(rtId))
             {
                 cTmpRepo tmp = new cTmpRepo(m_oConnState, "", "");
-                tmp.PrepareLocalTemplate(yn, rtId);
+                tmp.PrepareLocalTemplate(localDB, rtId);
             }
             ESRtTableRepo repo = new ESRtTableRepo();
             ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, true, false);
@@ -785,26 +785,26 @@ using System.Collections.Generic;
                 // DBMSType2 is set only on this path, not for tables loaded by GetWordRtTables.
                 table.DBMSType2 = dba.DBMSType;
             }
-            yp.Add(rtId, tables);
+            rtTablesCache.Add(rtId, tables);
             return tables;
         }
 
         private ESRtTables GetWordRtTables(string rtId)
         {
-            if (yp.ContainsKey(rtId))
+            if (rtTablesCache.ContainsKey(rtId))
             {
-                return yp[rtId];
+                return rtTablesCache[rtId];
             }
             ESTmpWordRepo wordRepo = new ESTmpWordRepo();
             wordRepo.Connect(st, "", "");
-            wordRepo.CreateTmpData(yn, rtId);
+            wordRepo.CreateTmpData(localDB, rtId);
             ESRtTableRepo repo = new ESRtTableRepo();
             ESRtTables tables = repo.GetAll_Local(rtId, localDba, CESEnum_TabStyle.unknown, false, false, false);
             if (tables == null)
             {
                 ThrowError(repo.ErrInfo);
             }
-            yp.Add(rtId, tables);
+            rtTablesCache.Add(rtId, tables);
             return tables;
         }
 
@@ -813,9 +813,9 @@ using System.Collections.Generic;
             string key = string.Format("{0}_{1}_{2}", rtIds, op, wftId);
             // Rules are cached per rtIds, op and wftId. An empty collection is cached too, while a
             // null result raises the repository error.
-            if (yr.ContainsKey(key))
+            if (rulesCache.ContainsKey(key))
             {
-                return yr[key];
+                return rulesCache[key];
             }
             CESType_FilterRule filter = new CESType_FilterRule();
             filter.rtIds = rtIds;
@@ -829,7 +829,7 @@ using System.Collections.Generic;
             {
                 ThrowError(repo.ErrInfo);
             }
-            yr.Add(key, rules);
+            rulesCache.Add(key, rules);
             return rules;
         }
 

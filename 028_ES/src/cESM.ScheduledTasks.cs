@@ -28,7 +28,7 @@ public partial class cESM : BaseDBOperator
         ClearErr();
 
         // 获得要自动提交的任务
-        Dictionary<string, string> dctToCommit = GetTasksToCommit(yj.UserId, autoCommitOnServer);
+        Dictionary<string, string> dctToCommit = GetTasksToCommit(curOperator.UserId, autoCommitOnServer);
         if ((dctToCommit.Count == 0)) { return true; }
 
         string sRtIds = "";
@@ -67,17 +67,17 @@ public partial class cESM : BaseDBOperator
                 BeginTrans(ref bTrans);
 
                 // 对象规则有可能被修改了，所以需清空之后重新加载
-                yr.Clear();
-                yt.gxp.Clear();
+                rulesCache.Clear();
+                procInstRepo.gxp.Clear();
                 iRtStateCnt = 0;
 
                 foreach (string sKey in dctToCommit.Keys)
                 {
-                    oTmpRepoe.PrepareLocalTemplate(this.yn, sKey);
+                    oTmpRepoe.PrepareLocalTemplate(this.localDB, sKey);
 
                     obRqs = this.GetRuleQuerys(sKey, iTId);
 
-                    yq = GetRtTables(sKey);
+                    curRtTables = GetRtTables(sKey);
 
                     sRtIds = dctToCommit[sKey];
                     // 将给出的任务信息用##@@分割，并存于sRtIds_array数组
@@ -159,10 +159,10 @@ public partial class cESM : BaseDBOperator
                                     || objActType == Enum_AutoCommitType.SenderIsSelf))
                             {
                                 sAutoCommitData = this.GetAutoCommitDataXml(sKey, iTId);
-                                if ((this.yo != null))
+                                if ((this.sharedRuleAgent != null))
                                 {
                                     // 清除hash表中对应的用户信息，以保证该hash表中的key和锁表中的key一致
-                                    this.yo.ClearUserInfo();
+                                    this.sharedRuleAgent.ClearUserInfo();
                                 }
                             }
                             aeh(sWiIds, sKey, sRcId, sWiId, iUserId, sAutoCommitData);
@@ -180,7 +180,7 @@ public partial class cESM : BaseDBOperator
                                 if (!blOk)
                                 {
                                     // 记录失败的任务，后续不再重试
-                                    SetErr((string.Format(errref, yq.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ErrInfo.ErrDescription))
+                                    SetErr((string.Format(errref, curRtTables.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ErrInfo.ErrDescription))
                                     , CESEnum_ErrType.Customed, "");
                                     if (!lstErr2attemptCommit.Contains(sRtIds_array[iRtIdCnt]))
                                         lstErr2attemptCommit.Add(sRtIds_array[iRtIdCnt]);
@@ -200,11 +200,11 @@ public partial class cESM : BaseDBOperator
                                 // transaction.
                                 var wDBA = DBHelper.CreateDba(this.st, "");
                                 DBHelper.LogAction(wDBA, m_oConnState, GetErrMsg(53141, new string[0])
-                                            , string.Format(errref, yq.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ex.Message)
+                                            , string.Format(errref, curRtTables.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ex.Message)
                                             , sKey, sRcId, sWiId, CESEnum_LogType.UserOperation);
                                 wDBA.CommitTrans();
                                 wDBA.CloseConn();
-                                SetErr((string.Format(errref, yq.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ex.Message))
+                                SetErr((string.Format(errref, curRtTables.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ex.Message))
                                         , CESEnum_ErrType.Customed, "");
                                 if ((!lstErr2attemptCommit.Contains(sRtIds_array[iRtIdCnt])))
                                     lstErr2attemptCommit.Add(sRtIds_array[iRtIdCnt]);
@@ -229,12 +229,12 @@ public partial class cESM : BaseDBOperator
                                 {
                                     CLDBCommon.IDBAccessor tmpDba = DBHelper.CreateDba(this.st, "");
                                     DBHelper.LogAction(tmpDba, m_oConnState, GetErrMsg(53141, new string[0])
-                                            , string.Format(errref, yq.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ErrInfo.ErrDescription)
+                                            , string.Format(errref, curRtTables.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ErrInfo.ErrDescription)
                                             , sKey, sRcId, sWiId, CESEnum_LogType.UserOperation);
 
                                     tmpDba.CommitTrans();
                                     tmpDba.CloseConn();
-                                    SetErr((string.Format(errref, yq.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ErrInfo.ErrDescription))
+                                    SetErr((string.Format(errref, curRtTables.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ErrInfo.ErrDescription))
                                         , CESEnum_ErrType.Customed, "");
                                     if (!lstErr2attemptCommit.Contains(sRtIds_array[iRtIdCnt]))
                                         lstErr2attemptCommit.Add(sRtIds_array[iRtIdCnt]);
@@ -244,7 +244,7 @@ public partial class cESM : BaseDBOperator
                             catch (Exception ex)
                             {
                                 DBHelper.LogAction(m_oDba, m_oConnState, GetErrMsg(53141, new string[0])
-                                        , string.Format(errref, yq.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ex.Message)
+                                        , string.Format(errref, curRtTables.Item(0).RtName, sTName, sRcId, sWiId, sWiDesc, ex.Message)
                                         , sKey, sRcId, sWiId, CESEnum_LogType.UserOperation);
 
                                 SetErr("Error in cESM.CommitDataWriterWorkItems: " + ex.Message, CESEnum_ErrType.Customed, "");
@@ -260,7 +260,7 @@ public partial class cESM : BaseDBOperator
                     }
                 }
 
-                PackDeletedRules(yr);
+                PackDeletedRules(rulesCache);
 
                 // This commits whatever the last pass left open. If it fails, the method returns
                 // false at once, before any message is sent.
@@ -275,7 +275,7 @@ public partial class cESM : BaseDBOperator
                 {
                     if (iRtStateCnt == 0)
                     {
-                        dctToCommit = GetTasksToCommit(yj.UserId, false);
+                        dctToCommit = GetTasksToCommit(curOperator.UserId, false);
                         if (dctToCommit.Count == 0 || !HasUntriedTask(dctToCommit, lstErr2attemptCommit)) { break; }
                     }
                     else
@@ -283,7 +283,7 @@ public partial class cESM : BaseDBOperator
                         dctToCommit = GetTasksToCommit(0, true);
                         if (dctToCommit.Count == 0)
                         {
-                            dctToCommit = GetTasksToCommit(yj.UserId, false);
+                            dctToCommit = GetTasksToCommit(curOperator.UserId, false);
                         }
                     }
                 }
@@ -292,12 +292,12 @@ public partial class cESM : BaseDBOperator
                     // Without server auto-commit, the loop ends after the first pass that attempts
                     // nothing.
                     if (iRtStateCnt == 0) { break; }
-                    dctToCommit = GetTasksToCommit(yj.UserId, false);
+                    dctToCommit = GetTasksToCommit(curOperator.UserId, false);
                 }
 
-                if (this.yv != 0)
+                if (this.msgOp != 0)
                 {
-                    cIMA.SendMsgNotify(this.st, this.yv);
+                    cIMA.SendMsgNotify(this.st, this.msgOp);
                 }
             }
 
@@ -342,7 +342,7 @@ public partial class cESM : BaseDBOperator
     {
         // Rows with the same RtId must come one after another. A RtId that shows up again after a
         // different one would be added to the dictionary a second time, and Dictionary.Add throws.
-        var obDT = this.yt.GetAutoCommitTable(autoCommit);
+        var obDT = this.procInstRepo.GetAutoCommitTable(autoCommit);
         Dictionary<string, string> dct意义待定 = new Dictionary<string, string>();
 
         // An empty result yields an empty dictionary, and the caller then returns true at once.
@@ -583,19 +583,19 @@ public partial class cESM : BaseDBOperator
 
     private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null, bool isImport = false)
     {
-        yq = GetRtTables(rtId);
+        curRtTables = GetRtTables(rtId);
         LoadCaseTables(kk, rtId, rcId, wiId, isImport);
-        zj.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
-        zj.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
+        casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId);
+        casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId);
         if (!string.IsNullOrEmpty(autoCommitData))
         {
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(autoCommitData);
             foreach (XmlElement data in doc.DocumentElement.ChildNodes)
             {
-                ESRtField fld = yq.FindFld(int.Parse(data.GetAttribute("Id")));
+                ESRtField fld = curRtTables.FindFld(int.Parse(data.GetAttribute("Id")));
                 if (fld == null) continue;
-                ESRtTable tab = yq.ItemById(fld.RttId);
+                ESRtTable tab = curRtTables.ItemById(fld.RttId);
                 string table = "T" + tab.Id + (tab.Style == CESEnum_TabStyle.cross ? "_" + fld.HeadMark : "");
                 cESParams ps = new cESParams();
                 ps.SetText(0, "v", data.GetAttribute("v"));
@@ -607,7 +607,7 @@ public partial class cESM : BaseDBOperator
         if (stdList != null && stdList.Count > 0)
         {
             string xml = "";
-            FillAutoIdsAndSysVars(rtId, kk, userId, ym.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
+            FillAutoIdsAndSysVars(rtId, kk, userId, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
         }
     }
 
@@ -809,10 +809,10 @@ public partial class cESM : BaseDBOperator
                     NotifyTaskExecErr(0, CESEnum_AutoTaskType.WfDeadline, objConnState.db, 1, objESM.ErrDescription);
                 }
 
-                if (objESM.za == null
+                if (objESM.fwSetting == null
                     || (
-                        !string.IsNullOrEmpty(objESM.za.FWSyscode)
-                        && !string.IsNullOrEmpty(objESM.za.FWUrl)
+                        !string.IsNullOrEmpty(objESM.fwSetting.FWSyscode)
+                        && !string.IsNullOrEmpty(objESM.fwSetting.FWUrl)
                         ))
                 {
                     objESM.aex(sIds, sIds);
@@ -1034,7 +1034,7 @@ public partial class cESM : BaseDBOperator
             // Ending the caller's own session also clears the user id on this object.
             if (sesId == this.m_oConnState.loginInfo.sesId)
             {
-                this.yj.UserId = 0;
+                this.curOperator.UserId = 0;
             }
             // A failure to notify the IM server is ignored, so the session still counts as ended.
             try

@@ -18,7 +18,7 @@ using ICSharpCode.SharpZipLib.Zip;
 
 public partial class cESM: BaseDBOperator
 {
-    LocalDB yn = new LocalDB();
+    LocalDB localDB = new LocalDB();
 
     #region  AddLog
 
@@ -281,7 +281,7 @@ public partial class cESM: BaseDBOperator
     {
         bool isHis = false;
 
-        this.yn.dhg(rtId, ref isHis);
+        this.localDB.dhg(rtId, ref isHis);
 
         ESRtTableRepo oRtRepo = new ESRtTableRepo();
         ESRtTables rts = oRtRepo.GetAll_Local(rtId, this.localDba, CESEnum_TabStyle.unknown, false, false, false);
@@ -695,7 +695,7 @@ public partial class cESM: BaseDBOperator
 
     #region 系统级
 
-    ESSyncQueueRepo yw = new ESSyncQueueRepo();
+    ESSyncQueueRepo syncQueueRepo = new ESSyncQueueRepo();
     #endregion
 
     #region  临时数据
@@ -704,7 +704,7 @@ public partial class cESM: BaseDBOperator
     public string CreateBySubServerNo = "";
     #endregion
 
-    private CESType_Operator yj = new CESType_Operator();
+    private CESType_Operator curOperator = new CESType_Operator();
 
     Dictionary<int, CESType_Operator> operatorCache = new Dictionary<int, CESType_Operator>();
 
@@ -734,12 +734,12 @@ public partial class cESM: BaseDBOperator
     }
 
     private FillState fillState = new FillState();
-    ESUsers yl = new ESUsers();
+    ESUsers userCache = new ESUsers();
 
-    Dictionary<string, ESRtTables> yp = new Dictionary<string, ESRtTables>();
-    ESRtTables yq = new ESRtTables();
+    Dictionary<string, ESRtTables> rtTablesCache = new Dictionary<string, ESRtTables>();
+    ESRtTables curRtTables = new ESRtTables();
 
-    Dictionary<string, cRules> yr = new Dictionary<string, cRules>();
+    Dictionary<string, cRules> rulesCache = new Dictionary<string, cRules>();
     Dictionary<string, RuleStamp> ruleStamps = new Dictionary<string, RuleStamp>();
     private class RuleStamp
     {
@@ -753,17 +753,17 @@ public partial class cESM: BaseDBOperator
         public int Value5;
     }
 
-    cProcInstRepo yt = new cProcInstRepo();
+    cProcInstRepo procInstRepo = new cProcInstRepo();
 
-    ESSyncSettingRepo yx = new ESSyncSettingRepo();
-    ESSyncSettings yz = new ESSyncSettings();
+    ESSyncSettingRepo syncSettingRepo = new ESSyncSettingRepo();
+    ESSyncSettings syncSettings = new ESSyncSettings();
 
-    FWRepo zb = new FWRepo();
+    FWRepo fwRepo = new FWRepo();
 
-    Dictionary<string, BOTable> zc = new Dictionary<string, BOTable>();
-    Dictionary<string, cRuleNewCase> zd = new Dictionary<string, cRuleNewCase>();
+    Dictionary<string, BOTable> tempTableCache = new Dictionary<string, BOTable>();
+    Dictionary<string, cRuleNewCase> newCaseRuleCache = new Dictionary<string, cRuleNewCase>();
 
-    ESStdAutoIdRepo zh = new ESStdAutoIdRepo();
+    ESStdAutoIdRepo stdAutoIdRepo = new ESStdAutoIdRepo();
     /// <summary>
     /// Reset clears the key and suffix together.
     /// </summary>
@@ -780,11 +780,11 @@ public partial class cESM: BaseDBOperator
     }
     private TmpSession tmpSession = new TmpSession();
 
-    Dictionary<string, bool> zf = new Dictionary<string, bool>();
+    Dictionary<string, bool> startedFlowCache = new Dictionary<string, bool>();
 
-    Dictionary<string, bool> zg = new Dictionary<string, bool>();
+    Dictionary<string, bool> workflowSenderCache = new Dictionary<string, bool>();
 
-    ESCasePic zj = new ESCasePic();
+    ESCasePic casePicRepo = new ESCasePic();
 
     /// <summary>
     /// One group of records written as one case: grpKey is the group's key; ss1 the record id,
@@ -804,7 +804,7 @@ public partial class cESM: BaseDBOperator
 
     /// <summary>
     /// Rtf (cell) of a template field: template afs, field afu, Rtf id afv, sheet afw, row afx,
-    /// column afy; cached in ys by "rtId_fldId".
+    /// column afy; cached in rtfInfoCache by "rtId_fldId".
     /// </summary>
     private class be
     {
@@ -815,7 +815,7 @@ public partial class cESM: BaseDBOperator
         public int afx;
         public int afy;
     }
-    Dictionary<string, be> ys = new Dictionary<string, be>();
+    Dictionary<string, be> rtfInfoCache = new Dictionary<string, be>();
 
     /// <summary>
     /// Lock and hidden information of the current template (afi) and task (afo), as the local
@@ -834,11 +834,11 @@ public partial class cESM: BaseDBOperator
         public string afp = "";
         public string QuerySetSearch = "";
     }
-    private LockAndHiddenInf ym = new LockAndHiddenInf();
+    private LockAndHiddenInf lockAndHiddenInf = new LockAndHiddenInf();
 
     private void ClearLockAndHiddenInf()
     {
-        ym = new LockAndHiddenInf();
+        lockAndHiddenInf = new LockAndHiddenInf();
     }
 
     /// <summary>Cases deleted in this object's work, as a comma list; afs clears it.</summary>
@@ -850,10 +850,10 @@ public partial class cESM: BaseDBOperator
             DelRcIds = "";
         }
     }
-    private DelState zi = new DelState();
+    private DelState delState = new DelState();
 
     /// <summary>Id of the PerFormance counter of the running case operation.</summary>
-    private int zk;
+    private int perfCounterId;
 
     private class TabInfo
     {

@@ -182,7 +182,7 @@ public partial class cESM : BaseDBOperator
             {
                 string expr1 = "";
                 cESParams ps = new cESParams();
-                yo.akj(expr, ref expr1, ref ps, false, dataIn != Enum_DataIn.eDataInLocalDB, distinct, this.m_oDba, Enum_RuleType.eRuleQry);
+                sharedRuleAgent.akj(expr, ref expr1, ref ps, false, dataIn != Enum_DataIn.eDataInLocalDB, distinct, this.m_oDba, Enum_RuleType.eRuleQry);
                 expr1 = SqlHelper.MakeSql(expr1, ps, m_oConnState.dbmsType, "", false, false);
                 rs = m_oDba.CommitQuery(expr1, null);
                 using (rs)
@@ -454,12 +454,12 @@ public partial class cESM : BaseDBOperator
             // A zero count means no source row with a non-null path existed under rcId.
             if (rs.get_fieldsInt(0) == 0)
             {//没有复制到，则追加
-                zj.cbg(eType, ref no, name, display, author, rcId, false, fileName, r, c, h, w);
+                casePicRepo.cbg(eType, ref no, name, display, author, rcId, false, fileName, r, c, h, w);
             }
             else
             {
                 Dictionary<string, String> maps = new Dictionary<string, string>();
-                zj.CaseSave(eType, cjId, display, fileName, "*", GetRtTables(display), ref maps, true, false, false);
+                casePicRepo.CaseSave(eType, cjId, display, fileName, "*", GetRtTables(display), ref maps, true, false, false);
             }
             sql = "delete from {0} where kk='{1}'";
             sql = string.Format(sql, tableName, cjId);
@@ -514,9 +514,9 @@ public partial class cESM : BaseDBOperator
     {
         //临时表
         BOTable tab;
-        if (!zc.ContainsKey(tableName))
+        if (!tempTableCache.ContainsKey(tableName))
         {
-            tab = yn.dhd(tableName, rs);
+            tab = localDB.dhd(tableName, rs);
             tab.JoinTrans(localDba);
             tab.AddField("kk", CLDBCommon.ESDataTypes.esdtText, "", "");
             tab.AddField("RcId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, true);
@@ -524,11 +524,11 @@ public partial class cESM : BaseDBOperator
             {
                 throw new ESProgException(tab.ErrDescription);
             }
-            zc.Add(tableName, tab);
+            tempTableCache.Add(tableName, tab);
         }
         else
         {
-            tab = zc[tableName];
+            tab = tempTableCache[tableName];
         }
         tab.Delete(true);
         if (!rs.eof)
@@ -585,7 +585,7 @@ public partial class cESM : BaseDBOperator
         }
         // Simple tables without mapped fields still get a kk/rn row so every simple target table
         // gets a record per group.
-        foreach (ESRtTable rett in yq)
+        foreach (ESRtTable rett in curRtTables)
         {
             if (rett.Style == CESEnum_TabStyle.simple)
             {
@@ -694,7 +694,7 @@ public partial class cESM : BaseDBOperator
                 rtfs = rtfs.Replace("1 as", "");
                 rtfs = rtfs.Replace("0 as", "");
                 sql = "insert into T" + rttId.ToString() + "(" + rtfs + ")";
-                if (yq.ContainsId(rttId) && yq.ItemById(rttId).Style != CESEnum_TabStyle.simple)
+                if (curRtTables.ContainsId(rttId) && curRtTables.ItemById(rttId).Style != CESEnum_TabStyle.simple)
                 {
                     sql += " select " + (mi.DistinctFromSelf ? "distinct " : "") + tabFlds[rttId] + " from " + tableName + " order by rcId, _ROWID_";
                 }
@@ -729,9 +729,9 @@ public partial class cESM : BaseDBOperator
             this.BeginTrans(ref bTheTransIsOk);
             //写用户日志
             string tasksString = "";
-            if (!yt.StopProc(rcIds_parallel_all, ref tasksString))
+            if (!procInstRepo.StopProc(rcIds_parallel_all, ref tasksString))
             {
-                ThrowError(yt.ErrInfo);
+                ThrowError(procInstRepo.ErrInfo);
             }
 
             foreach (string rcId_t in rcIds.Split(','))
@@ -823,13 +823,13 @@ public partial class cESM : BaseDBOperator
                 return true;
             }
             this.InsertSyncQueue(CESEnum_SyncQueueOp.DelProc, this.st.db, "", rcId, "");
-            this.PackDeletedRules(this.yr);
-            this.zj.AddDelCases(rcIds_parallel_all, false, "");
+            this.PackDeletedRules(this.rulesCache);
+            this.casePicRepo.AddDelCases(rcIds_parallel_all, false, "");
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)
             {
-                this.zj.ApplyDelete();
-                this.zj.EndBatch();
+                this.casePicRepo.ApplyDelete();
+                this.casePicRepo.EndBatch();
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
                 if (this.adt())
                 {
@@ -927,31 +927,31 @@ public partial class cESM : BaseDBOperator
     }
     private Boolean acz()
     {
-        Boolean result = zj.cak();
+        Boolean result = casePicRepo.cak();
         if (result)
         {
-            yr.Clear();
-            zi.afs();
+            rulesCache.Clear();
+            delState.afs();
         }
         return result;
     }
     private void ada()
     {
-        yr.Clear();
-        yp.Clear();
-        yl.Clear();
-        ys.Clear();
-        yt.gyl();
+        rulesCache.Clear();
+        rtTablesCache.Clear();
+        userCache.Clear();
+        rtfInfoCache.Clear();
+        procInstRepo.gyl();
         ResetMsgOp();
-        zi.afs();
-        yt.gxp.Clear();
+        delState.afs();
+        procInstRepo.gxp.Clear();
     }
     private void adb()
     {
-        zc.Clear();
-        zd.Clear();
-        zf.Clear();
-        zg.Clear();
+        tempTableCache.Clear();
+        newCaseRuleCache.Clear();
+        startedFlowCache.Clear();
+        workflowSenderCache.Clear();
     }
 
     #endregion

@@ -91,7 +91,7 @@ public partial class cESM : BaseDBOperator
             string[] arrRcId = rcIds.Split(',');
             cTmpRepo tRepo = new cTmpRepo();
             tRepo.Connect(m_oConnState, "", "");
-            tRepo.PrepareLocalTemplate(yn, rtId);
+            tRepo.PrepareLocalTemplate(localDB, rtId);
             cWorkItemRepo iRepo = new cWorkItemRepo();
             iRepo.Connect(m_oDba);
             // The step of the first work item is used for the whole batch.
@@ -100,12 +100,12 @@ public partial class cESM : BaseDBOperator
             {
                 ThrowError(iRepo.ErrInfo);
             }
-            int uId = yj.UserId;
+            int uId = curOperator.UserId;
             InitLockAndHiddenInf(rtId, uId, oWi.TId, false);
-            yn.dgs();
-            yq = GetRtTables(rtId);
+            localDB.dgs();
+            curRtTables = GetRtTables(rtId);
             // The fields the client gave a value for are not searched again.
-            List<cy> flds = GetFldStds(rtId, ym.afj, true);
+            List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.afj, true);
             if (!string.IsNullOrEmpty(datas))
             {
                 XmlDocument xmlDoc = new XmlDocument();
@@ -121,7 +121,7 @@ public partial class cESM : BaseDBOperator
             for (int i = 0; i < arrId.Length; i++)
             {
                 aeh(arrId[i], rtId, arrRcId[i], arrId[i], uId, datas, flds, false);
-                RunQryRule(rules, rtId, arrRcId[i], oWi.TName, uId, arrId[i], yo);
+                RunQryRule(rules, rtId, arrRcId[i], oWi.TName, uId, arrId[i], sharedRuleAgent);
                 if (!SaveCase(arrId[i], rtId, arrRcId[i], ref result, false, arrId[i], oWi.TId, oWi.TName, false, uId))
                 {
                     RollbackTrans(ref inTrans);
@@ -141,8 +141,8 @@ public partial class cESM : BaseDBOperator
             EndTrans(inTrans);
             try
             {
-                // The T{id} tables are dropped on every outcome; yq may still be null.
-                foreach (ESRtTable rt in yq)
+                // The T{id} tables are dropped on every outcome; curRtTables may still be null.
+                foreach (ESRtTable rt in curRtTables)
                 {
                     localDba.DeleteTable("T" + rt.Id.ToString());
                 }

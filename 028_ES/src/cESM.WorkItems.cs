@@ -227,7 +227,7 @@ using CLDBCommon;
                 ClearErr();
                 cWorkflow oWf = new cWorkflow();
                 string wftIds = "";
-                yt.gyz(kk, rtId, rcId, wftId, ref wftIds, ref oWf, true);
+                procInstRepo.gyz(kk, rtId, rcId, wftId, ref wftIds, ref oWf, true);
                 // With no following steps, nextWfts is returned untouched, not cleared.
                 if (string.IsNullOrEmpty(wftIds))//如果没有子环节 直接退出
                 {
@@ -265,7 +265,7 @@ using CLDBCommon;
                         }
                         else
                         {
-                            yt._GetTaskUsers(yj, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
+                            procInstRepo._GetTaskUsers(curOperator, kk, oTask, piId, ref usersInTasks, null); //给出可能的参与人员列表
                         }
                         bUsedInOtherTask = false;
                         foreach (CESType_wftAuthScope oScope in oTask.Auth.Scopes)
@@ -402,11 +402,11 @@ using CLDBCommon;
             adb();
             try
             {
-                cWorkItem oWi = yt.GetWorkItem(wiId);
+                cWorkItem oWi = procInstRepo.GetWorkItem(wiId);
                 // Raises error 35520 when the work item may not be sent back.
                 if (!oWi.CanReturn)
                 {
-                    ThrowError(35520, yt.ErrDescription);//错误 35520 (%1)
+                    ThrowError(35520, procInstRepo.ErrDescription);//错误 35520 (%1)
                 }
                 // Read before the transaction starts; the pictures themselves are handled only
                 // after commit.
@@ -434,7 +434,7 @@ using CLDBCommon;
                 // notified.
                 if (!string.IsNullOrEmpty(newWiId))
                 {
-                    oWi = yt.GetWorkItem(newWiId);
+                    oWi = procInstRepo.GetWorkItem(newWiId);
 
                     //撤退的时候发送消息
                     cWorkflowRepo repo = new cWorkflowRepo();
@@ -460,19 +460,19 @@ using CLDBCommon;
                             }
                         }
                         oWi.toId = receiUserIds;
-                        yt._CreateWi_Notice(yj, oTask, ref oWi, kk, oWi.Desc, null, null,null,null,CESEnum_ImQSourceType.wfBack);
+                        procInstRepo._CreateWi_Notice(curOperator, oTask, ref oWi, kk, oWi.Desc, null, null,null,null,CESEnum_ImQSourceType.wfBack);
                     }
                 }
-                PackDeletedRules(yr);
-                zj.AddDelCases(picsToDel, false, "", CESEnum_PicOrLink.none);
+                PackDeletedRules(rulesCache);
+                casePicRepo.AddDelCases(picsToDel, false, "", CESEnum_PicOrLink.none);
 
                 if (CommitTrans(ref inTrans))
                 {
                     //事务提交后才处理图片
                     if (bSendPic)
                     {
-                        zj.ApplyDelete();
-                        zj.EndBatch();
+                        casePicRepo.ApplyDelete();
+                        casePicRepo.EndBatch();
                     }
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopUntreadWi);
                     // Skipped while dba.inTrans is set; BatchBackWorkItem makes its own aex call
@@ -516,15 +516,15 @@ using CLDBCommon;
             ref string newWiId, ref string delIds, ref string picsToDel, ref cSaveResult saveResult, ref string rcIds, //返回参数
             string kk = "", string formFile = "")
         {
-            // yt.gyt fills firstWiId, wis, picIds and delPics. delIds and rcIds are passed by
+            // procInstRepo.gyt fills firstWiId, wis, picIds and delPics. delIds and rcIds are passed by
             // value, so gyt reads them but cannot extend them.
             string firstWiId = "";
             cWorkItems wis = new cWorkItems();
             string picIds = "";
             string delPics = "";
-            if (!yt.gyt(wiId, returnType, ref firstWiId, ref wis, ref picIds, delIds, ref delPics,rcIds))
+            if (!procInstRepo.gyt(wiId, returnType, ref firstWiId, ref wis, ref picIds, delIds, ref delPics,rcIds))
             {
-                ThrowError(35520 /*错误 %1 */, yt.ErrDescription);
+                ThrowError(35520 /*错误 %1 */, procInstRepo.ErrDescription);
             }
             // Event "8" rules run only when wiId is among the returned work items.
             cWorkItem oWi = wis.Item(wiId);
@@ -537,7 +537,7 @@ using CLDBCommon;
                 string strTp = rtId;
                 string eventId = "8";
                 cRules oRule = GetCachedRules(strTp, eventId, tId);
-                ExecRules(oRule, rtId, rcId, ref delIds, ref saveResult, kk, yj.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
+                ExecRules(oRule, rtId, rcId, ref delIds, ref saveResult, kk, curOperator.UserId, tId, tName, false, true, Enum_DataIn.eDataInServerDB, formFile);
             }
             if (!string.IsNullOrEmpty(picIds))
             {
@@ -587,8 +587,8 @@ using CLDBCommon;
         /// <param name="wfTId"></param>
         private void RestoreSavedData(string rtId, string rcId, string kk, string firstWiId, int wfTId = 0)
         {
-            // yq is the shared table list; it is replaced here and read by the loop below.
-            yq = GetRtTables(rtId);
+            // curRtTables is the shared table list; it is replaced here and read by the loop below.
+            curRtTables = GetRtTables(rtId);
             SetLockAndHiddenInf(rtId, wfTId);
             bool copyPic = false;
             bool copyRelation = false;
@@ -599,14 +599,14 @@ using CLDBCommon;
             string typeId = "";
             if (copyPic || copyRelation)
             {
-                typeId = ym.afj;
+                typeId = lockAndHiddenInf.afj;
                 if (copyPic)
                 {
-                    zj.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
+                    casePicRepo.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, curRtTables, ref fields, false, false, true);
                 }
                 if (copyRelation)
                 {
-                    zj.CaseSave(CESEnum_PicOrLink.eLink, kk, rtId, rcId, typeId, yq, ref fields, false, false, true);
+                    casePicRepo.CaseSave(CESEnum_PicOrLink.eLink, kk, rtId, rcId, typeId, curRtTables, ref fields, false, false, true);
                 }
             }
 
@@ -616,7 +616,7 @@ using CLDBCommon;
             wTasks = repo.GetDelDataFldIds(wfTId, rtId);
             // Only tables with Created set get their data restored; fields collected by the
             // picture and link copies is passed to each.
-            foreach (ESRtTable rt in yq)
+            foreach (ESRtTable rt in curRtTables)
             {
                 if (rt.Created)
                 {
@@ -646,7 +646,7 @@ using CLDBCommon;
             int uId = userId;
             if (uId == 0)
             {
-                uId = yj.UserId;
+                uId = curOperator.UserId;
             }
             bool inTrans = false;
             bool succeeded = false;
@@ -659,7 +659,7 @@ using CLDBCommon;
                 string[] arrrcId = rcIds.Split(',');
                 cTmpRepo tRepo = new cTmpRepo();
                 tRepo.Connect(m_oConnState, "", "");
-                tRepo.PrepareLocalTemplate(yn, rtId);
+                tRepo.PrepareLocalTemplate(localDB, rtId);
                 cWorkItemRepo iRepo = new cWorkItemRepo();
                 iRepo.Connect(m_oDba);
                 // The step id of the first work item is used for the whole batch.
@@ -670,9 +670,9 @@ using CLDBCommon;
                 }
                 int tId = oWi.TId;
                 InitLockAndHiddenInf(rtId, uId, tId, false);
-                yn.dgs();
-                yq = GetRtTables(rtId);
-                List<cy> flds = GetFldStds(rtId, ym.afj, true);
+                localDB.dgs();
+                curRtTables = GetRtTables(rtId);
+                List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.afj, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
                 // datas is a root of elements with Id and v attributes. The first v for each Id
@@ -753,10 +753,10 @@ using CLDBCommon;
                 EndTrans(inTrans);
                 try
                 {
-                    // Drops the T{id} tables on every outcome. yq may still be null if the failure
+                    // Drops the T{id} tables on every outcome. curRtTables may still be null if the failure
                     // came early, and any error here is swallowed, so it never replaces the
                     // result.
-                    foreach (ESRtTable rt in yq)
+                    foreach (ESRtTable rt in curRtTables)
                     {
                         localDba.DeleteTable("T" + rt.Id.ToString());
                     }
@@ -779,9 +779,9 @@ using CLDBCommon;
             {
                 BeginTrans(ref inTrans);
                 // A failed release throws, so nothing is committed.
-                if (!yt.ReleaseWorkitem(wiId))
+                if (!procInstRepo.ReleaseWorkitem(wiId))
                 {
-                    ThrowError(yt.ErrInfo);
+                    ThrowError(procInstRepo.ErrInfo);
                 }
                 return CommitTrans(ref inTrans);
             }
@@ -855,15 +855,15 @@ using CLDBCommon;
                 {
                     bool recached = false;
                     int tmpCachedVer = 0;
-                    yn.dhk(rtId, ref recached, ref tmpCachedVer, false);
+                    localDB.dhk(rtId, ref recached, ref tmpCachedVer, false);
                     if (recached)
                     {
-                        yn.dhl(rtId, tmpCachedVer, recached);
+                        localDB.dhl(rtId, tmpCachedVer, recached);
                     }
                 }
                 else
                 {
-                    yn.dhl(rtId, -1, true);
+                    localDB.dhl(rtId, -1, true);
                 }
                 return true;
             }

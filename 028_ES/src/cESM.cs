@@ -10,10 +10,10 @@ public partial class cESM : BaseDBOperator
 {
     public const string cstStaticConnSesId = "a00000";
 
-    private cRuleAgent yo;
+    private cRuleAgent sharedRuleAgent;
     private string extInfo;
 
-    private CESEnum_IMesop yv;
+    private CESEnum_IMesop msgOp;
 
     /// <summary>
     /// Exposes the private fileFormat field, which is initialised at declaration and so is never
@@ -26,14 +26,14 @@ public partial class cESM : BaseDBOperator
         get
         {
             // Returns "" instead of throwing before a local database has been attached.
-            if (yn == null)
+            if (localDB == null)
                 return "";
-            return yn.hlz;
+            return localDB.hlz;
         }
     }
     
     #region System settings    
-    private cESSysSetting za;
+    private cESSysSetting fwSetting;
     #endregion    
 
     private int curState;
@@ -41,9 +41,9 @@ public partial class cESM : BaseDBOperator
 
     private IDBAccessor localDba = null;
 
-    private cTmp zm = null;
-    private cTmpRepo zn = null;
-    private cRepCaseRepo zo = null;
+    private cTmp localTmp = null;
+    private cTmpRepo joinedTmpRepo = null;
+    private cRepCaseRepo joinedCaseRepo = null;
 
     private CESEnum_fileFormat fileFormat = new CESEnum_fileFormat();
 
@@ -58,26 +58,26 @@ public partial class cESM : BaseDBOperator
         if (!string.IsNullOrEmpty(m_sLocalDbKey))
         {
             localDba = DBHelper.CreateDba2Local(m_sLocalDbKey, "");
-            yn.dgt(st, m_sLocalDbKey);
+            localDB.dgt(st, m_sLocalDbKey);
         }
         // For a session connection, the operator must exist as a user in the target database. For
         // a static connection, the user id is taken directly from the login info.
         if (!IsStaticConn(st))
         {
-            yj = DBHelper.GetOperator(m_oDba, st.loginInfo.sesId);
-            if (yj.UserId == 0)
+            curOperator = DBHelper.GetOperator(m_oDba, st.loginInfo.sesId);
+            if (curOperator.UserId == 0)
                 ThrowError(53168); //当以 DirectConn 方式连接时，访问的数据库的登录用户必须在该数据库中存在
         }
         else
-            yj.UserId = st.loginInfo.userId;
+            curOperator.UserId = st.loginInfo.userId;
         // These helpers join this object's transaction so their writes commit or roll back
-        // together with it. yx and zb connect separately instead.
-        yt.JoinTrans(this, yn);
-        zj.JoinTrans(this);
-        yw.JoinTrans(this);
-        yx.Connect(st, "ESSystem", "");
-        zb.Connect(st);
-        zh.JoinTrans(this);
+        // together with it. syncSettingRepo and fwRepo connect separately instead.
+        procInstRepo.JoinTrans(this, localDB);
+        casePicRepo.JoinTrans(this);
+        syncQueueRepo.JoinTrans(this);
+        syncSettingRepo.Connect(st, "ESSystem", "");
+        fwRepo.Connect(st);
+        stdAutoIdRepo.JoinTrans(this);
     }
 
     public static bool IsStaticConn(CESTypeConnState st)
@@ -101,7 +101,7 @@ public partial class cESM : BaseDBOperator
             {
                 // chartPath is passed by ref, so each call can change the path that the next
                 // number receives.
-                zj.cbr("", eachNo, ref chartPath);
+                casePicRepo.cbr("", eachNo, ref chartPath);
             }
             return true;
         }
@@ -124,7 +124,7 @@ public partial class cESM : BaseDBOperator
         tmpRepo.Connect(m_oConnState);
         
         //update local db
-        tmpRepo.PrepareLocalTemplate(yn, tmpId);
+        tmpRepo.PrepareLocalTemplate(localDB, tmpId);
         cTmp oTmpLocal = tmpRepo.GetOne_Local(tmpId, m_sLocalDbKey);
         // The error is recorded, but whatever GetOne_Local returned is still handed back, so
         // callers must check the error state as well as the result.
