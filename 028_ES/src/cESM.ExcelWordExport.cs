@@ -64,7 +64,7 @@ using CLDBCommon;
                 newCaseRuleCache.Add(r.RuleId, krr);
             }
 
-            Dictionary<string, bf> kBfs = new Dictionary<string, bf>();
+            Dictionary<string, CaseGroup> kBfs = new Dictionary<string, CaseGroup>();
             acx(krr, ruleId, connCacheId, ref kBfs, recSrc);
 
             // No groups means nothing to save; returning here reserves no ids.
@@ -73,7 +73,7 @@ using CLDBCommon;
                 return;
             }
 
-            bf kaAll = null;
+            CaseGroup kaAll = null;
 
             // One id is reserved per group in a single call; the split array is indexed in the
             // same order as kBfs.Keys, so the loop below pairs the i-th key with the i-th id.
@@ -85,22 +85,22 @@ using CLDBCommon;
             CESType_RcOperator oper = null;
             int sessionUserId = 0;
 
-            // Each group gets its reserved id in ss1, and keys maps that id back to the group key.
-            // sa1 is replaced by the resolved operator's user id, and the first group's user
+            // Each group gets its reserved id in RcId, and keys maps that id back to the group key.
+            // UserId is replaced by the resolved operator's user id, and the first group's user
             // becomes the session user passed to afterWorkflowStart.
             foreach (string kk1 in kBfs.Keys)
             {
                 ix += 1;
                 kaAll = kBfs[kk1];
-                kaAll.ss1 = sWiIds[ix];
+                kaAll.RcId = sWiIds[ix];
 
                 keys.Add(sWiIds[ix], kk1);
 
                 oper = new CESType_RcOperator();
-                oper.RcId = kaAll.ss1;
-                oper.opUser = GetOperator(kaAll.sa1);
+                oper.RcId = kaAll.RcId;
+                oper.opUser = GetOperator(kaAll.UserId);
                 opers.Add(oper);
-                kaAll.sa1 = oper.opUser.UserId;
+                kaAll.UserId = oper.opUser.UserId;
                 if (sessionUserId == 0)
                 {
                     sessionUserId = oper.opUser.UserId;
@@ -154,8 +154,8 @@ using CLDBCommon;
                 {
                     grpKey = keys[sWiIds[i2]];
                     kaAll = kBfs[grpKey];
-                    kaAll.ss3 = riIds_c[i2];
-                    kaAll.ss4 = rNameS_c[i2];
+                    kaAll.WiId = riIds_c[i2];
+                    kaAll.WorkerName = rNameS_c[i2];
                 }
             }
 
@@ -211,22 +211,22 @@ using CLDBCommon;
             cSaveResult saveRes = new cSaveResult();
             IESRecordset rs = null;
             BOTable rtBo = null;
-            foreach (bf rd in kBfs.Values)
+            foreach (CaseGroup rd in kBfs.Values)
             {
-                rcId = rd.ss1;
-                wiId = rd.ss3;
-                workerName = rd.ss4;
+                rcId = rd.RcId;
+                wiId = rd.WiId;
+                workerName = rd.WorkerName;
                 grpKey = rd.grpKey;
                 // kaAll still holds the last group from the loops above, so every group uses that
-                // group's sa1 here, not its own.
+                // group's UserId here, not its own.
                 if (hasLinkDefs)
                 {
-                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.sa1, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
+                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.UserId, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
                 }
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.
                 saveRes.clear();
-                SaveCase(grpKey, destRtId, rcId, ref saveRes, true, wiId, modified, workers, autoCommit, rd.sa1, "", false, isInclHyper, isInclLink, isInclHyper, true, workerName, "", Enum_AutoCommitType.None);
+                SaveCase(grpKey, destRtId, rcId, ref saveRes, true, wiId, modified, workers, autoCommit, rd.UserId, "", false, isInclHyper, isInclLink, isInclHyper, true, workerName, "", Enum_AutoCommitType.None);
                 Pubfunc.f_mergeSet(saveRes.newNormalWiIds, ref b.newNormalWiIds, ',');
                 Pubfunc.f_mergeSet(saveRes.ReSaveRcIds, ref b.ReSaveRcIds, ',');
                 // OpenIds entries have the form "rcId:wiId", e.g. "R12:W34"; wiId is empty when no
@@ -270,10 +270,10 @@ using CLDBCommon;
             // picKeys lives across all groups, so each distinct picture value's key is computed
             // once per call; picLinks is rebuilt per group.
             Dictionary<string, string> picKeys = new Dictionary<string, string>();
-            foreach (bf bf1 in kBfs.Values)
+            foreach (CaseGroup bf1 in kBfs.Values)
             {
                 grpKey = bf1.grpKey;
-                rcId = bf1.ss1;
+                rcId = bf1.RcId;
                 picLinks = new Dictionary<string, string>();
                 foreach (int rtId in tags.Keys)
                 {
@@ -402,7 +402,7 @@ using CLDBCommon;
                 }
             }
 
-            Dictionary<string, bf> kBfs = new Dictionary<string, bf>();
+            Dictionary<string, CaseGroup> kBfs = new Dictionary<string, CaseGroup>();
             save2WordGetGroups(krr, ruleId, ref kBfs);
             // No groups means no document; the picture directory is not cleared on this path.
             if (kBfs.Count == 0)
@@ -436,7 +436,7 @@ using CLDBCommon;
             string grpKey = "";
             string sql = "";
             int ret;
-            foreach (bf bf1 in kBfs.Values)
+            foreach (CaseGroup bf1 in kBfs.Values)
             {
                 grpKey = bf1.grpKey;
                 // For mail merge, tabData and fldData are shared across all groups and accumulate
@@ -642,7 +642,7 @@ using CLDBCommon;
         }
 
         /// <summary>按填充字段把记录分组，并写入各目标表</summary>
-        private void save2WordGetGroups(cRuleNewWord krr, string ruleId, ref Dictionary<string, bf> kBfs)
+        private void save2WordGetGroups(cRuleNewWord krr, string ruleId, ref Dictionary<string, CaseGroup> kBfs)
         {
             // Simple-style fields decide grouping: rows whose simple fields all match, with null
             // treated as empty, fall into one group. Other styles only add columns to insert.
@@ -687,7 +687,7 @@ using CLDBCommon;
             Dictionary<string, string> kkMap = new Dictionary<string, string>();
             string sql = "";
             string grpKey = "";
-            bf bf1 = null;
+            CaseGroup bf1 = null;
             int grpNo = 0;
             string oldKk;
             cESParams ps;
@@ -733,7 +733,7 @@ using CLDBCommon;
                         grpKey = kkMap[oldKk];
                         if (!kBfs.ContainsKey(grpKey))
                         {
-                            bf1 = new bf();
+                            bf1 = new CaseGroup();
                             bf1.grpKey = grpKey;
                             kBfs.Add(grpKey, bf1);
                         }
@@ -743,7 +743,7 @@ using CLDBCommon;
                         grpNo++;
                         grpKey = Pubfunc.GetRndName() + grpNo.ToString();
                         kkMap.Add(oldKk, grpKey);
-                        bf1 = new bf();
+                        bf1 = new CaseGroup();
                         bf1.grpKey = grpKey;
                         kBfs.Add(grpKey, bf1);
                     }

@@ -261,7 +261,7 @@ public partial class cESM : BaseDBOperator
         // The results are cached in rtfInfoCache under "rtId_fldId", for example "R5_12". Misses are not
         // cached, so an absent mapping is queried again on each call.
         string cacheKey = string.Format("{0}_{1}", rtId, fldId);
-        be rtfInfo = null;
+        RtfInfo rtfInfo = null;
         if (this.rtfInfoCache.ContainsKey(cacheKey))
         {
             rtfInfo = this.rtfInfoCache[cacheKey];
@@ -288,19 +288,19 @@ public partial class cESM : BaseDBOperator
             {
                 return;
             }
-            rtfInfo = new be();
-            rtfInfo.aft = rtId;
-            rtfInfo.afu = fldId;
-            rtfInfo.afv = bOTable.GetFldValue<int>("RtfId", 0, false);
-            rtfInfo.afw = bOTable.GetFldValue<int>("SheetId", 0, false);
-            rtfInfo.afx = bOTable.GetFldValue<int>("Rf", 0, false);
-            rtfInfo.afy = bOTable.GetFldValue<int>("Cf", 0, false);
+            rtfInfo = new RtfInfo();
+            rtfInfo.RtId = rtId;
+            rtfInfo.FldId = fldId;
+            rtfInfo.RtfId = bOTable.GetFldValue<int>("RtfId", 0, false);
+            rtfInfo.SheetId = bOTable.GetFldValue<int>("SheetId", 0, false);
+            rtfInfo.Rf = bOTable.GetFldValue<int>("Rf", 0, false);
+            rtfInfo.Cf = bOTable.GetFldValue<int>("Cf", 0, false);
             this.rtfInfoCache.Add(cacheKey, rtfInfo);
         }
-        rtfId = rtfInfo.afv;
-        sheetId = rtfInfo.afw;
-        rf = rtfInfo.afx;
-        cf = rtfInfo.afy;
+        rtfId = rtfInfo.RtfId;
+        sheetId = rtfInfo.SheetId;
+        rf = rtfInfo.Rf;
+        cf = rtfInfo.Cf;
     }
 
     void acd(IESRecordset rs, cRuleBase rule, string rcId, string wkDirKey, string xlsFile = "")

@@ -787,35 +787,35 @@ public partial class cESM: BaseDBOperator
     ESCasePic casePicRepo = new ESCasePic();
 
     /// <summary>
-    /// One group of records written as one case: grpKey is the group's key; ss1 the record id,
-    /// ss3 the work item id and ss4 the worker name reserved for it; sa1 the operating user;
-    /// agd/age the web API id and name that a request group is bound to.
+    /// One group of records written as one case: grpKey is the group's key; RcId the record id,
+    /// WiId the work item id and WorkerName the worker name reserved for it; UserId the operating user;
+    /// WebApiId/WebApiName the web API id and name that a request group is bound to.
     /// </summary>
-    internal class bf
+    internal class CaseGroup
     {
         public string grpKey = "";
-        public string ss1 = "";
-        public string ss3 = "";
-        public string ss4 = "";
-        public int sa1;
-        public int agd;
-        public string age = "";
+        public string RcId = "";
+        public string WiId = "";
+        public string WorkerName = "";
+        public int UserId;
+        public int WebApiId;
+        public string WebApiName = "";
     }
 
     /// <summary>
-    /// Rtf (cell) of a template field: template afs, field afu, Rtf id afv, sheet afw, row afx,
-    /// column afy; cached in rtfInfoCache by "rtId_fldId".
+    /// Rtf (cell) of a template field: template RtId, field FldId, Rtf id RtfId, sheet SheetId, row Rf,
+    /// column Cf; cached in rtfInfoCache by "rtId_fldId".
     /// </summary>
-    private class be
+    private class RtfInfo
     {
-        public string aft = "";
-        public int afu;
-        public int afv;
-        public int afw;
-        public int afx;
-        public int afy;
+        public string RtId = "";
+        public int FldId;
+        public int RtfId;
+        public int SheetId;
+        public int Rf;
+        public int Cf;
     }
-    Dictionary<string, be> rtfInfoCache = new Dictionary<string, be>();
+    Dictionary<string, RtfInfo> rtfInfoCache = new Dictionary<string, RtfInfo>();
 
     /// <summary>
     /// Lock and hidden information of the current template (afi) and task (afo), as the local

@@ -62,7 +62,7 @@ public partial class cESM : BaseDBOperator
         eswar.gc_Rebuildata(esWa, localDba);
 
         //根据不同的查询填报方式，生成获取时需要的kk值
-        Dictionary<string, cESM.bf> tbIds = new Dictionary<string, cESM.bf>();
+        Dictionary<string, cESM.CaseGroup> tbIds = new Dictionary<string, cESM.CaseGroup>();
         if (bt != null)
         {
             GroupApiRows(fillManner, tableName, ref tbIds, bt, distinctFromSelf, esWa);
@@ -87,7 +87,7 @@ public partial class cESM : BaseDBOperator
         string lastKk = "";
         // Each group key becomes one request: the API is called once per generated kk, and the
         // last kk is kept for the body write-back below.
-        foreach (cESM.bf ef in tbIds.Values)
+        foreach (cESM.CaseGroup ef in tbIds.Values)
         {
             lastKk = ef.grpKey;
             if (!eswar._Call(lastKk, esWa, localDba, ref reqContent, ref respContent, ref headers))
@@ -255,7 +255,7 @@ public partial class cESM : BaseDBOperator
     /// the apiT tables. All body fields are used as grouping columns; any non-body field switches
     /// to per-group keys built from the min rowid of equal body values.
     /// </summary>
-    private void GroupApiRows(ESRuleApi_FillManner fillManner, string bt, ref Dictionary<string, cESM.bf> tbIds, BOTable rs, Boolean distinct, ESWebApi esWa)
+    private void GroupApiRows(ESRuleApi_FillManner fillManner, string bt, ref Dictionary<string, cESM.CaseGroup> tbIds, BOTable rs, Boolean distinct, ESWebApi esWa)
     {
         string rtf;
         //条件：只要有一个RT是横向表，那么以横向表所在行的ID为表的KK，否则取全局唯一的kk
@@ -301,7 +301,7 @@ public partial class cESM : BaseDBOperator
         Dictionary<string, string> keys = new Dictionary<string, string>();
         string sql = "";
         string sql_update = "";
-        cESM.bf rtId = null;
+        cESM.CaseGroup rtId = null;
         int keyId = 0;
         // With no body fields every row shares one random kk, stored under the key "1" so the loop
         // below reuses it for all rows.
@@ -340,7 +340,7 @@ public partial class cESM : BaseDBOperator
                     sql_update = keys[kk];
                     if (!tbIds.ContainsKey(sql_update))
                     {
-                        rtId = new cESM.bf();
+                        rtId = new cESM.CaseGroup();
                         rtId.grpKey = sql_update;
                         tbIds.Add(sql_update, rtId);
                     }
@@ -353,7 +353,7 @@ public partial class cESM : BaseDBOperator
                     keyId++;
                     sql_update = Pubfunc.GetRndName() + keyId.ToString();
                     keys.Add(kk, sql_update);
-                    rtId = new cESM.bf();
+                    rtId = new cESM.CaseGroup();
                     rtId.grpKey = sql_update;
                     tbIds.Add(sql_update, rtId);
                 }
@@ -538,7 +538,7 @@ public partial class cESM : BaseDBOperator
         }
         return tab;
     }
-    private void acx(cRuleNewCase mi, string tableName, int webApiId, ref Dictionary<string, cESM.bf> tbIds, BOTable rs)
+    private void acx(cRuleNewCase mi, string tableName, int webApiId, ref Dictionary<string, cESM.CaseGroup> tbIds, BOTable rs)
     {
         string rtf;
         //条件：只要有一个RT是横向表，那么以横向表所在行的ID为表的KK，否则取全局唯一的kk
@@ -610,7 +610,7 @@ public partial class cESM : BaseDBOperator
         Dictionary<string, string> keys = new Dictionary<string, string>();
         string sql = "";
         string sql_update = "";
-        cESM.bf rtId = null;
+        cESM.CaseGroup rtId = null;
         int keyId = 0;
         if (string.IsNullOrEmpty(join_t1t2))
         {
@@ -649,18 +649,18 @@ public partial class cESM : BaseDBOperator
                     sql_update = keys[kk];
                     if (!tbIds.ContainsKey(sql_update))
                     {
-                        rtId = new cESM.bf();
+                        rtId = new cESM.CaseGroup();
                         rtId.grpKey = sql_update;
                         if (mi.FillerType == 1 && mi.FillerRtfId != 0)
                         {
                             // Here tbIds has no entry for sql_update yet, so this indexer lookup
                             // throws KeyNotFoundException.
-                            tbIds[sql_update].agd = rs2.get_fieldsInt(3);
-                            tbIds[sql_update].age = rs2.get_fieldsText(2);
+                            tbIds[sql_update].WebApiId = rs2.get_fieldsInt(3);
+                            tbIds[sql_update].WebApiName = rs2.get_fieldsText(2);
                         }
                         else
                         {
-                            tbIds[sql_update].agd = webApiId;
+                            tbIds[sql_update].WebApiId = webApiId;
                         }
                         tbIds.Add(sql_update, rtId);
                     }
@@ -670,16 +670,16 @@ public partial class cESM : BaseDBOperator
                     keyId++;
                     sql_update = Pubfunc.GetRndName() + keyId.ToString();
                     keys.Add(kk, sql_update);
-                    rtId = new cESM.bf();
+                    rtId = new cESM.CaseGroup();
                     rtId.grpKey = sql_update;
                     if (mi.FillerType == 1 && mi.FillerRtfId != 0)
                     {
-                        rtId.agd = rs2.get_fieldsInt(3);
-                        rtId.age = rs2.get_fieldsText(2);
+                        rtId.WebApiId = rs2.get_fieldsInt(3);
+                        rtId.WebApiName = rs2.get_fieldsText(2);
                     }
                     else
                     {
-                        rtId.agd = webApiId;
+                        rtId.WebApiId = webApiId;
                     }
                     tbIds.Add(sql_update, rtId);
                 }
