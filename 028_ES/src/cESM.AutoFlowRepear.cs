@@ -124,12 +124,12 @@ public partial class cESM : BaseDBOperator
             cTmpRepo tmpRepo = new cTmpRepo();
             tmpRepo.Connect(localDba);
             bool tmpFlag = tmpRepo.NeedMakeThumbnail(rtId);
-            casePicRepo.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, lockAndHiddenInf.afj, curRtTables, ref picLinkMap, ifAdd, tmpFlag, true);
+            casePicRepo.CaseSave(CESEnum_PicOrLink.ePic, dataKey, rtId, rcId, lockAndHiddenInf.FldsHasAuth, curRtTables, ref picLinkMap, ifAdd, tmpFlag, true);
         }
 
         if (hasLink)
         {
-            casePicRepo.CaseSave(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, lockAndHiddenInf.afj, curRtTables, ref picLinkMap, ifAdd, false, true);
+            casePicRepo.CaseSave(CESEnum_PicOrLink.eLink, dataKey, rtId, rcId, lockAndHiddenInf.FldsHasAuth, curRtTables, ref picLinkMap, ifAdd, false, true);
         }
 
         if (hasSpecial)
@@ -160,7 +160,7 @@ public partial class cESM : BaseDBOperator
             }
         }
 
-        string actionName = sharedRuleAgent.alv(lockAndHiddenInf.afl, ResourceExternal.LoadResString(53135, "FinishFlow"));
+        string actionName = sharedRuleAgent.alv(lockAndHiddenInf.IndexSpec, ResourceExternal.LoadResString(53135, "FinishFlow"));
         if (actionName.Contains("<T"))
         {
             ThrowError("Error in cESM._CaseSave: " + ResourceExternal.ErrMsg(53136));

@@ -684,11 +684,11 @@ public partial class cESM : BaseDBOperator {
                 string tbname_fldname = "";
                 if (string.IsNullOrEmpty(fldsByBindChg))
                 {//未指定字段时，按rtId、tId取需自增的字段，已取过则直接使用
-                    if (lockAndHiddenInf.afi != rtId || lockAndHiddenInf.afo != tId)//没有获取过
+                    if (lockAndHiddenInf.RtId != rtId || lockAndHiddenInf.TId != tId)//没有获取过
                     {
                         SetLockAndHiddenInf(rtId, tId);
                     }
-                    tbname_fldname = lockAndHiddenInf.afk;
+                    tbname_fldname = lockAndHiddenInf.FldsHasAutoIdBefSave;
                 }
                 else
                 {

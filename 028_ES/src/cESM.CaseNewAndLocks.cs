@@ -575,16 +575,16 @@ using ESBasic;
 
                 InitLockAndHiddenInf(rtId, oUser.UserId, wftId, false);
 
-                if (!string.IsNullOrEmpty(lockAndHiddenInf.afj))
+                if (!string.IsNullOrEmpty(lockAndHiddenInf.FldsHasAuth))
                 {
                     //一定要在完成所有的数据拷贝后再执行计算器否则公式中对相关字段引用的值不对.
-                    FillAutoValuesAndDicts(rtId, kk, oUser.UserId, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
+                    FillAutoValuesAndDicts(rtId, kk, oUser.UserId, lockAndHiddenInf.FldsHasAuth, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
                 abp(rtId, kk);
 
 
-                lockFlds = this.GetLockedFlds(rtId, lockAndHiddenInf.afj);
+                lockFlds = this.GetLockedFlds(rtId, lockAndHiddenInf.FldsHasAuth);
                 hiddenFlds = this.GetHiddenFlds(rtId, userId, wftId, onlyShowCompletedFlds, "", false, false, "");
 
 
@@ -755,32 +755,32 @@ using ESBasic;
         /// </summary>
         private void InitLockAndHiddenInf(string rtId, int userId, int wftId = 0, bool withBarcode = false)
         {
-            lockAndHiddenInf.afj = "";
-            lockAndHiddenInf.afk = "";
-            lockAndHiddenInf.afm = "";
-            lockAndHiddenInf.afl = "";
-            lockAndHiddenInf.afn = "";
-            lockAndHiddenInf.afi = rtId;
-            lockAndHiddenInf.afo = wftId;
+            lockAndHiddenInf.FldsHasAuth = "";
+            lockAndHiddenInf.FldsHasAutoIdBefSave = "";
+            lockAndHiddenInf.FldIdsHasAutoIdBefSave = "";
+            lockAndHiddenInf.IndexSpec = "";
+            lockAndHiddenInf.FldsHasBarcodeBefSave = "";
+            lockAndHiddenInf.RtId = rtId;
+            lockAndHiddenInf.TId = wftId;
 
             if (wftId == 0)
             {
-                lockAndHiddenInf.afj = GetFldsHasAuth(rtId, userId);
+                lockAndHiddenInf.FldsHasAuth = GetFldsHasAuth(rtId, userId);
             }
             else
             {
-                lockAndHiddenInf.afj = GetFldsHasAuth(wftId);
+                lockAndHiddenInf.FldsHasAuth = GetFldsHasAuth(wftId);
             }
 
-            if (!string.IsNullOrEmpty(lockAndHiddenInf.afj))
+            if (!string.IsNullOrEmpty(lockAndHiddenInf.FldsHasAuth))
             {
-                lockAndHiddenInf.afk = GetFldsHasAutoIdBefSave(rtId, lockAndHiddenInf.afj, ref lockAndHiddenInf.afm);
-                lockAndHiddenInf.afp = GetFldsBase64(rtId, lockAndHiddenInf.afj);
+                lockAndHiddenInf.FldsHasAutoIdBefSave = GetFldsHasAutoIdBefSave(rtId, lockAndHiddenInf.FldsHasAuth, ref lockAndHiddenInf.FldIdsHasAutoIdBefSave);
+                lockAndHiddenInf.FldsBase64 = GetFldsBase64(rtId, lockAndHiddenInf.FldsHasAuth);
             }
 
             if (withBarcode)
             {
-                lockAndHiddenInf.afn = GetFldsHasBarcodeBefSave(rtId);
+                lockAndHiddenInf.FldsHasBarcodeBefSave = GetFldsHasBarcodeBefSave(rtId);
             }
 
             SaveLockAndHiddenInf();
@@ -981,33 +981,33 @@ using ESBasic;
         {
             BOTable oBo = localDB.dhr("", true);
             oBo.Connect(localDba);
-            oBo.SetFilter("RtId", lockAndHiddenInf.afi);
+            oBo.SetFilter("RtId", lockAndHiddenInf.RtId);
             if (!oBo.GetOne("IndexSpec"))
             {
                 ThrowError(oBo.ErrInfo);
             }
             if (oBo.RecordNum > 0)
             {
-                lockAndHiddenInf.afl = oBo.GetFldText("IndexSpec", 0);
+                lockAndHiddenInf.IndexSpec = oBo.GetFldText("IndexSpec", 0);
             }
 
             oBo = localDB.dhr("", true);
             oBo.JoinTrans(localDba);
-            oBo.SetFilter("RtId", lockAndHiddenInf.afi);
-            oBo.SetFilter("TId", lockAndHiddenInf.afo);
+            oBo.SetFilter("RtId", lockAndHiddenInf.RtId);
+            oBo.SetFilter("TId", lockAndHiddenInf.TId);
             if (!oBo.Delete(true))
             {
                 ThrowError(oBo.ErrInfo);
             }
 
-            oBo.SetFldValue("RtId", lockAndHiddenInf.afi, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("FldsHasAuth", lockAndHiddenInf.afj, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("fldsHasAutoIdBefsave", lockAndHiddenInf.afk, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("fldIdsHasAutoIdBeforesave", lockAndHiddenInf.afm, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("FldsHasBarcodeBefSave", lockAndHiddenInf.afn, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("IndexSpec", lockAndHiddenInf.afl, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("TId", lockAndHiddenInf.afo, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
-            oBo.SetFldValue("FldsBase64", lockAndHiddenInf.afp, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("RtId", lockAndHiddenInf.RtId, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("FldsHasAuth", lockAndHiddenInf.FldsHasAuth, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("fldsHasAutoIdBefsave", lockAndHiddenInf.FldsHasAutoIdBefSave, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("fldIdsHasAutoIdBeforesave", lockAndHiddenInf.FldIdsHasAutoIdBefSave, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("FldsHasBarcodeBefSave", lockAndHiddenInf.FldsHasBarcodeBefSave, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("IndexSpec", lockAndHiddenInf.IndexSpec, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("TId", lockAndHiddenInf.TId, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
+            oBo.SetFldValue("FldsBase64", lockAndHiddenInf.FldsBase64, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
             if (!oBo.Add2DB(-1, "", true, -1, false, true))
             {
                 ThrowError(oBo.ErrInfo);
@@ -1019,7 +1019,7 @@ using ESBasic;
         /// </summary>
         private void SetLockAndHiddenInf(string rtId, int wftId)
         {
-            if (lockAndHiddenInf.afi == rtId && lockAndHiddenInf.afo == wftId) return;
+            if (lockAndHiddenInf.RtId == rtId && lockAndHiddenInf.TId == wftId) return;
 
             BOTable oBo = localDB.dhr("", true);
             oBo.ClearValuesAndFilter();
@@ -1030,14 +1030,14 @@ using ESBasic;
                 ThrowError(oBo.ErrInfo);
             }
 
-            lockAndHiddenInf.afi = oBo.GetFldText("RtId");
-            lockAndHiddenInf.afj = oBo.GetFldText("FldsHasAuth");
-            lockAndHiddenInf.afk = oBo.GetFldText("fldsHasAutoIdBefsave");
-            lockAndHiddenInf.afm = oBo.GetFldText("fldIdsHasAutoIdBeforesave");
-            lockAndHiddenInf.afl = oBo.GetFldText("IndexSpec");
-            lockAndHiddenInf.afn = oBo.GetFldText("FldsHasBarcodeBefSave");
-            lockAndHiddenInf.afo = oBo.GetFldValue<int>("TId");
-            lockAndHiddenInf.afp = oBo.GetFldText("FldsBase64");
+            lockAndHiddenInf.RtId = oBo.GetFldText("RtId");
+            lockAndHiddenInf.FldsHasAuth = oBo.GetFldText("FldsHasAuth");
+            lockAndHiddenInf.FldsHasAutoIdBefSave = oBo.GetFldText("fldsHasAutoIdBefsave");
+            lockAndHiddenInf.FldIdsHasAutoIdBefSave = oBo.GetFldText("fldIdsHasAutoIdBeforesave");
+            lockAndHiddenInf.IndexSpec = oBo.GetFldText("IndexSpec");
+            lockAndHiddenInf.FldsHasBarcodeBefSave = oBo.GetFldText("FldsHasBarcodeBefSave");
+            lockAndHiddenInf.TId = oBo.GetFldValue<int>("TId");
+            lockAndHiddenInf.FldsBase64 = oBo.GetFldText("FldsBase64");
         }
 
 

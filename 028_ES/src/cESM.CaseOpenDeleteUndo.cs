@@ -910,12 +910,12 @@ using CLDBCommon;
                 if (!readOnly)
                 {
                     InitLockAndHiddenInf(kh, this.curOperator.UserId, result.wftId,true);
-                    result.lockFlds = GetLockedFlds(kh, this.lockAndHiddenInf.afj);
+                    result.lockFlds = GetLockedFlds(kh, this.lockAndHiddenInf.FldsHasAuth);
                 }
                 else
                 {
-                    this.lockAndHiddenInf.afi = kh;
-                    this.lockAndHiddenInf.afp = GetFldsBase64(kh, "*");
+                    this.lockAndHiddenInf.RtId = kh;
+                    this.lockAndHiddenInf.FldsBase64 = GetFldsBase64(kh, "*");
                     this.SaveLockAndHiddenInf();
                 }
                 result.hideFlds = GetHiddenFlds(kh, this.curOperator.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
@@ -944,9 +944,9 @@ using CLDBCommon;
                 // found.
                 LoadCaseTables(ki, kh, rcId, ked2 ? wiId : "", false, false);
 
-                if (!readOnly && !string.IsNullOrEmpty(lockAndHiddenInf.afj))
+                if (!readOnly && !string.IsNullOrEmpty(lockAndHiddenInf.FldsHasAuth))
                 {
-                    FillAutoValuesAndDicts(kh, ki, this.curOperator.UserId,lockAndHiddenInf.afj , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    FillAutoValuesAndDicts(kh, ki, this.curOperator.UserId,lockAndHiddenInf.FldsHasAuth , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
                 abp(result.rtId, result.kk);
 

@@ -202,7 +202,7 @@ using CLDBCommon;
             // group's operator and the modified count from the workflow step.
             InitLockAndHiddenInf(destRtId, sessionUserId, modified, false);
 
-            List<cy> linkDefs = GetFldStds(destRtId, lockAndHiddenInf.afj, false);
+            List<cy> linkDefs = GetFldStds(destRtId, lockAndHiddenInf.FldsHasAuth, false);
             bool hasLinkDefs = linkDefs.Count > 0;
 
             string rcId = "";
@@ -221,7 +221,7 @@ using CLDBCommon;
                 // group's UserId here, not its own.
                 if (hasLinkDefs)
                 {
-                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.UserId, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
+                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.UserId, lockAndHiddenInf.FldsHasAuth, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
                 }
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.

@@ -693,7 +693,7 @@ using System.Security.Cryptography;
             try
             {
                 // 如果模板与表格关系变了，需要重新生成模板的条码配置属性
-                if (lockAndHiddenInf.afi != rtId || lockAndHiddenInf.afo != tId)
+                if (lockAndHiddenInf.RtId != rtId || lockAndHiddenInf.TId != tId)
                 {
                     SetLockAndHiddenInf(rtId, tId);
                 }

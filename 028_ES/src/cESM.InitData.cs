@@ -870,7 +870,7 @@ using ESCore;
 			this.ada();
 			this.EnsureRuleAgent();
 			this.localDB.dgs();
-			this.lockAndHiddenInf.afi = rtId;
+			this.lockAndHiddenInf.RtId = rtId;
 			this.SaveLockAndHiddenInf();
 			this.curRtTables = this.GetRtTables(rtId);
 			string[] array = wiIds.Split(new char[]

@@ -20,13 +20,13 @@ public partial class cESM : BaseDBOperator {
 		ada();
 		EnsureRuleAgent();
 		localDB.dgs();
-		lockAndHiddenInf.afi = sUnionId_;
+		lockAndHiddenInf.RtId = sUnionId_;
 		SaveLockAndHiddenInf();
 		//取得联增数据所属的模板
 		curRtTables = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
-		List<cy> tRts = GetFldStds(sUnionId_, lockAndHiddenInf.afj, false);
+		List<cy> tRts = GetFldStds(sUnionId_, lockAndHiddenInf.FldsHasAuth, false);
 		//为每条报告添加联增数据
 		string sRcIdsCompare = rcIdsCompare;
 		string[] aRcIdsCompare = sRcIdsCompare.Split(',');

@@ -451,7 +451,7 @@ using System.Collections.Generic;
             {
                 // Any exception ends in false with the error recorded, and the finally block still
                 // ends the transaction that inTrans tracks.
-                delState.afs();
+                delState.Clear();
                 SetErr("Error in cESM.ExecURules: " + ex.Message, CESEnum_ErrType.Customed, "");
                 return false;
             }

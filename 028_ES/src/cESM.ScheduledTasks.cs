@@ -607,7 +607,7 @@ public partial class cESM : BaseDBOperator
         if (stdList != null && stdList.Count > 0)
         {
             string xml = "";
-            FillAutoIdsAndSysVars(rtId, kk, userId, lockAndHiddenInf.afj, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
+            FillAutoIdsAndSysVars(rtId, kk, userId, lockAndHiddenInf.FldsHasAuth, m_oConnState.loginInfo.sesId, rcId, ref xml, wiId, stdList);
         }
     }
 

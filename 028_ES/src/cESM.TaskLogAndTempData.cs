@@ -818,20 +818,20 @@ public partial class cESM: BaseDBOperator
     Dictionary<string, RtfInfo> rtfInfoCache = new Dictionary<string, RtfInfo>();
 
     /// <summary>
-    /// Lock and hidden information of the current template (afi) and task (afo), as the local
-    /// table keeps it: fields with edit authority afj, auto-id fields before save afk (their ids
-    /// afm), IndexSpec afl, barcode fields before save afn, Base64 fields afp.
+    /// Lock and hidden information of the current template (RtId) and task (TId), as the local
+    /// table keeps it: fields with edit authority FldsHasAuth, auto-id fields before save FldsHasAutoIdBefSave (their ids
+    /// FldIdsHasAutoIdBefSave), IndexSpec, barcode fields before save FldsHasBarcodeBefSave, Base64 fields FldsBase64.
     /// </summary>
     private class LockAndHiddenInf
     {
-        public string afi = "";
-        public string afj = "";
-        public string afk = "";
-        public string afl = "";
-        public string afm = "";
-        public string afn = "";
-        public int afo;
-        public string afp = "";
+        public string RtId = "";
+        public string FldsHasAuth = "";
+        public string FldsHasAutoIdBefSave = "";
+        public string IndexSpec = "";
+        public string FldIdsHasAutoIdBefSave = "";
+        public string FldsHasBarcodeBefSave = "";
+        public int TId;
+        public string FldsBase64 = "";
         public string QuerySetSearch = "";
     }
     private LockAndHiddenInf lockAndHiddenInf = new LockAndHiddenInf();
@@ -841,11 +841,11 @@ public partial class cESM: BaseDBOperator
         lockAndHiddenInf = new LockAndHiddenInf();
     }
 
-    /// <summary>Cases deleted in this object's work, as a comma list; afs clears it.</summary>
+    /// <summary>Cases deleted in this object's work, as a comma list; Clear empties it.</summary>
     private class DelState
     {
         public string DelRcIds = "";
-        public void afs()
+        public void Clear()
         {
             DelRcIds = "";
         }

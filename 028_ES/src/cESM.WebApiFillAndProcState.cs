@@ -931,7 +931,7 @@ public partial class cESM : BaseDBOperator
         if (result)
         {
             rulesCache.Clear();
-            delState.afs();
+            delState.Clear();
         }
         return result;
     }
@@ -943,7 +943,7 @@ public partial class cESM : BaseDBOperator
         rtfInfoCache.Clear();
         procInstRepo.gyl();
         ResetMsgOp();
-        delState.afs();
+        delState.Clear();
         procInstRepo.gxp.Clear();
     }
     private void adb()

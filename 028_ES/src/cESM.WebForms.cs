@@ -105,7 +105,7 @@ public partial class cESM : BaseDBOperator
             localDB.dgs();
             curRtTables = GetRtTables(rtId);
             // The fields the client gave a value for are not searched again.
-            List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.afj, true);
+            List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
             if (!string.IsNullOrEmpty(datas))
             {
                 XmlDocument xmlDoc = new XmlDocument();

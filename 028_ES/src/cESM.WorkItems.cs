@@ -599,7 +599,7 @@ using CLDBCommon;
             string typeId = "";
             if (copyPic || copyRelation)
             {
-                typeId = lockAndHiddenInf.afj;
+                typeId = lockAndHiddenInf.FldsHasAuth;
                 if (copyPic)
                 {
                     casePicRepo.CaseSave(CESEnum_PicOrLink.ePic, kk, rtId, rcId, typeId, curRtTables, ref fields, false, false, true);
@@ -672,7 +672,7 @@ using CLDBCommon;
                 InitLockAndHiddenInf(rtId, uId, tId, false);
                 localDB.dgs();
                 curRtTables = GetRtTables(rtId);
-                List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.afj, true);
+                List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
                 // datas is a root of elements with Id and v attributes. The first v for each Id
