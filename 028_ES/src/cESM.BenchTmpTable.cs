@@ -70,9 +70,9 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 获取user信息并执行自增自动id,执行系统变量
         /// </summary>
-        private void FillAutoIdsAndSysVars(string rtId, string kk, int userId, string rtfIds, string sesId, string rcId, ref string xml, string wiId = "", List<cy> stdList = null)
+        private void FillAutoIdsAndSysVars(string rtId, string kk, int userId, string rtfIds, string sesId, string rcId, ref string xml, string wiId = "", List<AutoValueFld> stdList = null)
         {
-            List<cy> items = stdList;
+            List<AutoValueFld> items = stdList;
             if (items == null)
             {
                 items = GetFldStds(rtId, rtfIds, false);
@@ -88,7 +88,7 @@ public partial class cESM : BaseDBOperator {
             object sysVal_val = null;
             BOTable tab = new BOTable();
             tab.Connect(localDba);
-            cy item;
+            AutoValueFld item;
             ESRtTable rt;
             ESRtField fld;
             string autoIds = "";
@@ -96,14 +96,14 @@ public partial class cESM : BaseDBOperator {
             {
                 item = items[i];
                 sysVal_val = null;
-                tbl = "T" + item.clr.ToString();
-                if (item.cly == 4) { tbl = tbl + "_" + item.clx.ToString(); }
-                c2 = "F" + item.cls.ToString();
+                tbl = "T" + item.RttId.ToString();
+                if (item.Style == 4) { tbl = tbl + "_" + item.HeadMark.ToString(); }
+                c2 = "F" + item.RtfId.ToString();
                 tab.SetTableName(tbl, "", "", "", "");
-                tab.AddField(c2, DBHelper.BaseType2DataType(item.clz, item.cma, item.cmb), "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
+                tab.AddField(c2, DBHelper.BaseType2DataType(item.BaseType, item.L, item.D), "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
                 tab.AddField("kk", ESDataTypes.ct_String, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, false, true, true, "", false, false, false);
                 tab.SetFilter("kk", kk, "=", null, false);
-                if (item.clt != CESEnum_StdType.stdSysvar || item.clw == 0)
+                if (item.StdType != CESEnum_StdType.stdSysvar || item.StdValRefresh == 0)
                 {
                     tab.SetFilterNullOrEmpty(c2);
                 }
@@ -112,24 +112,24 @@ public partial class cESM : BaseDBOperator {
                     if (rs == null) { ThrowError(tab.ErrInfo); }
                     if (rs.eof) { continue; }
                 }
-                if (item.clt == CESEnum_StdType.stdAutoId)
+                if (item.StdType == CESEnum_StdType.stdAutoId)
                 {
                     ESRtTables ESRts = GetRtTables(rtId);
-                    rt = ESRts.ItemById(item.clr);
-                    fld = rt.Fields.ItemById(item.cls);
+                    rt = ESRts.ItemById(item.RttId);
+                    fld = rt.Fields.ItemById(item.RtfId);
                     if (sysVal.Count == 0)
                     {
                         RulePubFunc.f_getUserInfo(ref sysVal, ref sysValByName, m_oDba, userId, true, m_oConnState.loginInfo.sesId);
                     }
                     AssignAutoIds(kk, rtId, rcId, wiId, rt, fld, ESRts, ref autoIds, true, userId, sysValByName);
                 }
-                else if (item.clt == CESEnum_StdType.stdSysvar)
+                else if (item.StdType == CESEnum_StdType.stdSysvar)
                 {
                     if (sysVal.Count == 0)
                     {
                         RulePubFunc.f_getUserInfo(ref sysVal, ref sysValByName, m_oDba, userId, true, m_oConnState.loginInfo.sesId);
                     }
-                    if (sysVal.ContainsKey(item.clv)) { sysVal_val = sysVal[item.clv]; }
+                    if (sysVal.ContainsKey(item.StdBuiltInId)) { sysVal_val = sysVal[item.StdBuiltInId]; }
                     tab.ClearValues();
                     tab.SetFldValue(c2, sysVal_val, 0, false, (object)null, Enum_FldValueState.normal, true, false, true);
                     if (!tab.UpdateByFilter(c2, -1)) { ThrowError(tab.ErrInfo); }
@@ -149,7 +149,7 @@ public partial class cESM : BaseDBOperator {
         /// <summary>
         /// 干：根据rtId、rtfIds取字段的标准信息
         /// </summary>
-        private List<cy> GetFldStds(string rtId, string rtfIds, bool extended = false)
+        private List<AutoValueFld> GetFldStds(string rtId, string rtfIds, bool extended = false)
         {
             ESRtFieldRepo rtfRepo = new ESRtFieldRepo();
             rtfRepo.Connect(localDba);

@@ -202,7 +202,7 @@ using CLDBCommon;
             // group's operator and the modified count from the workflow step.
             InitLockAndHiddenInf(destRtId, sessionUserId, modified, false);
 
-            List<cy> linkDefs = GetFldStds(destRtId, lockAndHiddenInf.FldsHasAuth, false);
+            List<AutoValueFld> linkDefs = GetFldStds(destRtId, lockAndHiddenInf.FldsHasAuth, false);
             bool hasLinkDefs = linkDefs.Count > 0;
 
             string rcId = "";

@@ -36,7 +36,7 @@ public partial class cESM : BaseDBOperator
 		bool toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
 		localDB.dgs();
 		curRtTables = GetRtTablesAndRtfs(rtId);
-		List<cy> querySets = GetQuerySetForSearch(rtId, lockAndHiddenInf.QuerySetSearch, true);
+		List<AutoValueFld> querySets = GetQuerySetForSearch(rtId, lockAndHiddenInf.QuerySetSearch, true);
 		Dictionary<int, string> dictionary = new Dictionary<int, string>();
 		if (!string.IsNullOrEmpty(datas))
 		{
@@ -60,7 +60,7 @@ public partial class cESM : BaseDBOperator
 				// does not overwrite it. Only one matching entry is removed.
 				for (int num2 = querySets.Count - 1; num2 >= 0; num2--)
 				{
-					if (querySets[num2].cls == num)
+					if (querySets[num2].RtfId == num)
 					{
 						querySets.RemoveAt(num2);
 						break;
@@ -72,7 +72,7 @@ public partial class cESM : BaseDBOperator
 		bool toBindAutonum = false;
 		for (int i = 0; i < querySets.Count; i++)
 		{
-			if (querySets[i].clt == CESEnum_StdType.stdAutoId)
+			if (querySets[i].StdType == CESEnum_StdType.stdAutoId)
 			{
 				toBindAutonum = true;
 				break;
@@ -94,10 +94,10 @@ public partial class cESM : BaseDBOperator
 			passing_stdName = array[i];
 			passing_stdIds = passing_stdName;
 			name = array2[i];
-			foreach (cy cs in querySets)
+			foreach (AutoValueFld cs in querySets)
 			{
-				ESRtTable rtTable = curRtTables.ItemById(cs.clr);
-				ESRtField rtField = rtTable.Fields.ItemById(cs.cls);
+				ESRtTable rtTable = curRtTables.ItemById(cs.RttId);
+				ESRtField rtField = rtTable.Fields.ItemById(cs.RtfId);
 				if (NewIdNeedsToAdd(passing_stdIds, name, passing_stdName, cs))
 				{
 					GenerateNewId(passing_stdIds, rtId, name, passing_stdName, rtTable, rtField, curRtTables, ref newIdText, false, 0, null);
@@ -188,7 +188,7 @@ public partial class cESM : BaseDBOperator
 	/// empty (if NewIdBindChg is set), and at least one bound value in the temp row differs from
 	/// the stored data.
 	/// </summary>
-	private bool NewIdNeedsToAdd(string stdName, string val, string saveFromName, cy cs)
+	private bool NewIdNeedsToAdd(string stdName, string val, string saveFromName, AutoValueFld cs)
 	{
 		BOTable bOTable = new BOTable();
 		bOTable.Connect(m_oDba);
@@ -196,8 +196,8 @@ public partial class cESM : BaseDBOperator
 		bOTable.AddField("StdName", CLDBCommon.ESDataTypes.ftText);
 		bOTable.AddField("StdType", CLDBCommon.ESDataTypes.ftLong);
 		bOTable.AddField("StdId", CLDBCommon.ESDataTypes.ftLong);
-		bOTable.SetFilter("StdName", cs.clu);
-		bOTable.SetFilter("StdType", cs.clt);
+		bOTable.SetFilter("StdName", cs.StdName);
+		bOTable.SetFilter("StdType", cs.StdType);
 		if (!bOTable.GetOne("StdId", false))
 		{
 			ThrowError(bOTable.ErrInfo);
@@ -213,7 +213,7 @@ public partial class cESM : BaseDBOperator
 		bOTable.AddField("NoBindNoId", CLDBCommon.ESDataTypes.ftLong);
 		bOTable.AddField("NewIdBindChg", CLDBCommon.ESDataTypes.ftLong);
 		bOTable.SetFilter("StdId", num);
-		bOTable.SetFilter("RtfId", cs.cls);
+		bOTable.SetFilter("RtfId", cs.RtfId);
 		if (!bOTable.GetOne(""))
 		{
 			ThrowError(bOTable.ErrInfo);
@@ -234,7 +234,7 @@ public partial class cESM : BaseDBOperator
 		bOTable.AddField("BindRtfId", CLDBCommon.ESDataTypes.ftLong);
 		bOTable.AddField("PartType", CLDBCommon.ESDataTypes.ftLong);
 		bOTable.SetFilter("StdId", num);
-		bOTable.SetFilter("RtfId", cs.cls);
+		bOTable.SetFilter("RtfId", cs.RtfId);
 		bOTable.SetFilter("PartType", 5);
 		if (!bOTable.GetList(false, ""))
 		{
@@ -253,18 +253,18 @@ public partial class cESM : BaseDBOperator
 		BOTable bOTable2 = new BOTable();
 		ESRtField fld;
 		ESRtField fld2;
-		ESRtTable rtById = curRtTables.ItemById(cs.clr);
+		ESRtTable rtById = curRtTables.ItemById(cs.RttId);
 		bOTable2.Connect(localDba);
-		string text = "T" + cs.clr;
+		string text = "T" + cs.RttId;
 		// When cly is 4 the temp table carries a suffix, e.g. clr 3 and clx 7 give "T3_7" instead
 		// of "T3".
-		if (cs.cly == 4)
+		if (cs.Style == 4)
 		{
-			text = text + "_" + cs.clx;
+			text = text + "_" + cs.HeadMark;
 		}
 		bOTable2.SetTableName(text);
 		bOTable2.AddField("kk", CLDBCommon.ESDataTypes.ftText);
-		bOTable2.AddField("F" + cs.cls, DBHelper.BaseType2DataType(cs.clz, cs.cma, cs.cmb));
+		bOTable2.AddField("F" + cs.RtfId, DBHelper.BaseType2DataType(cs.BaseType, cs.L, cs.D));
 		for (int j = 0; j < list.Count; j++)
 		{
 			fld2 = rtById.Fields.ItemById(list[j]);
@@ -291,7 +291,7 @@ public partial class cESM : BaseDBOperator
 		}
 		int pageNum = 0;
 		string stateDateOption = "";
-		fld = rtById.Fields.ItemById(cs.cls);
+		fld = rtById.Fields.ItemById(cs.RtfId);
 		cGetData cGetData = new cGetData();
 		cGetData.Connect(m_oDba);
 		CLDBCommon.IESRecordset iESRecordset = cGetData.GetData(rtById, ref pageNum, ref stateDateOption, val, saveFromName, 0, 0, "");
@@ -365,7 +365,7 @@ public partial class cESM : BaseDBOperator
 		}
 	}
 
-	private void SaveTableDatas(string[] passing_wiIds, string[] passing_stdIds, string rtIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<cy> toSearchClsLn = null, bool toCheckRequired = false)
+	private void SaveTableDatas(string[] passing_wiIds, string[] passing_stdIds, string rtIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<AutoValueFld> toSearchClsLn = null, bool toCheckRequired = false)
 	{
 		localDba.BeginTrans();
 		for (int i = 0; i < passing_stdIds.Length; i++)
@@ -415,7 +415,7 @@ public partial class cESM : BaseDBOperator
 			{
 				for (int j = 0; j < toSearchClsLn.Count; j++)
 				{
-					if (toSearchClsLn[j].cls == key2)
+					if (toSearchClsLn[j].RtfId == key2)
 					{
 						toSearchClsLn.RemoveAt(j);
 						break;
@@ -440,7 +440,7 @@ public partial class cESM : BaseDBOperator
 		}
 	}
 
-	private void GenerateNewItem(string stdId, string rtId, string wiId, string wiIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<cy> toSearchClsLn = null, bool toCheckRequired = false)
+	private void GenerateNewItem(string stdId, string rtId, string wiId, string wiIds, int saveUserId, Dictionary<int, string> passingDictEsence = null, List<AutoValueFld> toSearchClsLn = null, bool toCheckRequired = false)
 	{
 		if (toSearchClsLn == null)
 		{
@@ -470,7 +470,7 @@ public partial class cESM : BaseDBOperator
 				// not overwrite it.
 				for (int i = 0; i < toSearchClsLn.Count; i++)
 				{
-					if (toSearchClsLn[i].cls == key)
+					if (toSearchClsLn[i].RtfId == key)
 					{
 						toSearchClsLn.RemoveAt(i);
 						break;
@@ -491,7 +491,7 @@ public partial class cESM : BaseDBOperator
 		}
 	}
 
-	private void GenerateTemplate(string stdId, string rtId, string wiId, string wiIds, int saveUserId, string passingXml = "", List<cy> toSearchClsLn = null)
+	private void GenerateTemplate(string stdId, string rtId, string wiId, string wiIds, int saveUserId, string passingXml = "", List<AutoValueFld> toSearchClsLn = null)
 	{
 		Dictionary<int, string> dictionary = new Dictionary<int, string>();
 		if (!string.IsNullOrEmpty(passingXml))

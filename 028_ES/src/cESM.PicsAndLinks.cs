@@ -26,7 +26,7 @@ public partial class cESM : BaseDBOperator {
 		curRtTables = GetRtTables(sUnionId_);
 
 		//取得要合并的模板
-		List<cy> tRts = GetFldStds(sUnionId_, lockAndHiddenInf.FldsHasAuth, false);
+		List<AutoValueFld> tRts = GetFldStds(sUnionId_, lockAndHiddenInf.FldsHasAuth, false);
 		//为每条报告添加联增数据
 		string sRcIdsCompare = rcIdsCompare;
 		string[] aRcIdsCompare = sRcIdsCompare.Split(',');

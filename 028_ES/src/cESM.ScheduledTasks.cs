@@ -566,7 +566,7 @@ public partial class cESM : BaseDBOperator
         ruleAgent.Reset();
     }
 
-    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, Dictionary<int, string> vals, List<cy> stdList, bool isImport)
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, Dictionary<int, string> vals, List<AutoValueFld> stdList, bool isImport)
     {
         // The field values (field id -> value) go in as the autoCommit data's Id/v elements.
         XmlDocument doc = new XmlDocument();
@@ -581,7 +581,7 @@ public partial class cESM : BaseDBOperator
         aeh(kk, rtId, rcId, wiId, userId, vals.Count > 0 ? doc.OuterXml : "", stdList, isImport);
     }
 
-    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<cy> stdList = null, bool isImport = false)
+    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<AutoValueFld> stdList = null, bool isImport = false)
     {
         curRtTables = GetRtTables(rtId);
         LoadCaseTables(kk, rtId, rcId, wiId, isImport);

@@ -105,7 +105,7 @@ public partial class cESM : BaseDBOperator
             localDB.dgs();
             curRtTables = GetRtTables(rtId);
             // The fields the client gave a value for are not searched again.
-            List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
+            List<AutoValueFld> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
             if (!string.IsNullOrEmpty(datas))
             {
                 XmlDocument xmlDoc = new XmlDocument();
@@ -113,7 +113,7 @@ public partial class cESM : BaseDBOperator
                 foreach (XmlElement row in xmlDoc.DocumentElement.ChildNodes)
                 {
                     int ccls = Pubfunc.getNodeAttr(row, "Id", 0);
-                    flds.RemoveAll(f => f.cls == ccls);
+                    flds.RemoveAll(f => f.RtfId == ccls);
                 }
             }
             cRuleQrys rules = GetRuleQuerys(rtId, oWi.TId);

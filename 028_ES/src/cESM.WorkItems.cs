@@ -672,7 +672,7 @@ using CLDBCommon;
                 InitLockAndHiddenInf(rtId, uId, tId, false);
                 localDB.dgs();
                 curRtTables = GetRtTables(rtId);
-                List<cy> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
+                List<AutoValueFld> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
                 // datas is a root of elements with Id and v attributes. The first v for each Id
@@ -697,7 +697,7 @@ using CLDBCommon;
                             dictVals.Add(ccls, v);
                             for (int h = flds.Count - 1; h >= 0; h--)
                             {
-                                if (flds[h].cls == ccls)
+                                if (flds[h].RtfId == ccls)
                                 {
                                     flds.RemoveAt(h);
                                     break;

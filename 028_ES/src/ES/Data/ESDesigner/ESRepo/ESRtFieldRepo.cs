@@ -3045,11 +3045,11 @@ namespace ES.Data.ESDesigner.ESRepo
         /// <summary>
         /// 获取模板中需要自动取值的字段
         /// </summary>
-        internal List<cy> GetAutoValueFlds(string rtId, string rtfIds = "*", bool includeAll = false)
+        internal List<AutoValueFld> GetAutoValueFlds(string rtId, string rtfIds = "*", bool includeAll = false)
         {
             // Returns the system-variable and auto-id fields of a template. An rtfIds value of "*"
             // means all fields.
-            List<cy> result = new List<cy>();
+            List<AutoValueFld> result = new List<AutoValueFld>();
             string fldNames = "RttId,RtfId,StdType,StdName,AutoIdGen,StdBuiltInId,StdValRefresh,HeadMark,Style,BaseType,D,L";
             MainTable.SetFilter("RtId", rtId);
             if (rtfIds != "*")
@@ -3070,7 +3070,7 @@ namespace ES.Data.ESDesigner.ESRepo
 
             BOTable subIdBinds = SubTable("ES_RTF_IDBIND");
             int bindCount = subIdBinds.RecordNum;
-            cy item = null;
+            AutoValueFld item = null;
             CESEnum_StdType stdType = CESEnum_StdType.unknown;
             int rtfId = 0;
             bool skip = false;
@@ -3104,18 +3104,18 @@ namespace ES.Data.ESDesigner.ESRepo
                     }
                 }
 
-                item = new cy();
-                item.clr = MainTable.GetFldValue<int>("RttId", i);
-                item.cls = rtfId;
-                item.clt = stdType;
-                item.clu = MainTable.GetFldValue<string>("StdName", i);
-                item.clv = MainTable.GetFldValue<int>("StdBuiltInId", i);
-                item.clw = MainTable.GetFldValue<int>("StdValRefresh", i);
-                item.clx = MainTable.GetFldValue<int>("HeadMark", i);
-                item.cly = MainTable.GetFldValue<int>("Style", i);
-                item.clz = (CESEnum_BaseType)MainTable.GetFldValue<int>("BaseType", i);
-                item.cma = MainTable.GetFldValue<int>("L", i);
-                item.cmb = MainTable.GetFldValue<int>("D", i);
+                item = new AutoValueFld();
+                item.RttId = MainTable.GetFldValue<int>("RttId", i);
+                item.RtfId = rtfId;
+                item.StdType = stdType;
+                item.StdName = MainTable.GetFldValue<string>("StdName", i);
+                item.StdBuiltInId = MainTable.GetFldValue<int>("StdBuiltInId", i);
+                item.StdValRefresh = MainTable.GetFldValue<int>("StdValRefresh", i);
+                item.HeadMark = MainTable.GetFldValue<int>("HeadMark", i);
+                item.Style = MainTable.GetFldValue<int>("Style", i);
+                item.BaseType = (CESEnum_BaseType)MainTable.GetFldValue<int>("BaseType", i);
+                item.L = MainTable.GetFldValue<int>("L", i);
+                item.D = MainTable.GetFldValue<int>("D", i);
                 result.Add(item);
             }
             return result;
