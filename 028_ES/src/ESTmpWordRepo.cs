@@ -1335,7 +1335,7 @@ public class ESTmpWordRepo : cBORepo
     internal void CreateTmpData(LocalDB local, string rtId)
     {
         bool loaded = false;
-        if (!local.dhh(rtId, ref loaded))
+        if (!local.PrepareTemplate(rtId, ref loaded))
             ThrowError(local.ErrInfo);
     }
 

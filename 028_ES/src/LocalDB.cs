@@ -32,10 +32,10 @@ public class LocalDB : BaseDBOperator
     public IDBAccessor Dba { get { return m_oLocal; } }
 
     /// <summary>The local key, from which DBHelper.CreateDba2Local reaches the same file.</summary>
-    public string hlz { get { return m_sLocalDbKey; } }
+    public string LocalDbKey { get { return m_sLocalDbKey; } }
 
     /// <summary>Attaches the local database of key to the connection st and creates the case work tables it lacks.</summary>
-    public void dgt(CESTypeConnState st, string key)
+    public void AttachLocalDB(CESTypeConnState st, string key)
     {
         Connect(st, "", key);
         m_oLocal = DBHelper.CreateDba2Local(key, "");
@@ -47,13 +47,13 @@ public class LocalDB : BaseDBOperator
     }
 
     /// <summary>Opens the local database of key (OpenLocalDB).</summary>
-    public void dgu(CESTypeConnState st, string key)
+    public void OpenLocalDB(CESTypeConnState st, string key)
     {
-        dgt(st, key);
+        AttachLocalDB(st, key);
     }
 
     /// <summary>Empties the case work tables, so that SQL across tables reads only the data written next.</summary>
-    public void dgs()
+    public void ClearCaseTables()
     {
         foreach (string t in CaseTables)
         {
@@ -66,7 +66,7 @@ public class LocalDB : BaseDBOperator
     }
 
     /// <summary>Whether the definition of template rtId stands in the local database.</summary>
-    public bool dgv(string rtId)
+    public bool IsTmpCached(string rtId)
     {
         return m_dCached.ContainsKey(rtId);
     }
@@ -75,7 +75,7 @@ public class LocalDB : BaseDBOperator
     /// Compares the cached version of template rtId with the application database's: recache is set when
     /// the template is not cached, its version changed, or force; ver gets the current version.
     /// </summary>
-    public void dhk(string rtId, ref bool recache, ref int ver, bool force)
+    public void CheckTmpVersion(string rtId, ref bool recache, ref int ver, bool force)
     {
         ver = TmpVer(rtId);
         int cached;
@@ -83,22 +83,22 @@ public class LocalDB : BaseDBOperator
     }
 
     /// <summary>Copies the definition of template rtId when recache or not cached yet, and keeps version ver (-1: the current one).</summary>
-    public void dhl(string rtId, int ver, bool recache)
+    public void CacheTemplate(string rtId, int ver, bool recache)
     {
-        if (!recache && dgv(rtId)) return;
+        if (!recache && IsTmpCached(rtId)) return;
         if (ver == -1) ver = TmpVer(rtId);
         CopyTemplates(rtId);
         m_dCached[rtId] = ver;
     }
 
     /// <summary>Makes sure template rtId is cached; loaded tells whether it was copied now. False on an error.</summary>
-    public bool dhh(string rtId, ref bool loaded)
+    public bool PrepareTemplate(string rtId, ref bool loaded)
     {
-        return dhg(rtId, ref loaded);
+        return PrepareTemplates(rtId, ref loaded);
     }
 
     /// <summary>Caches the templates rtIds (comma separated) that are not cached yet; loaded tells whether any was copied now.</summary>
-    public bool dhg(string rtIds, ref bool loaded)
+    public bool PrepareTemplates(string rtIds, ref bool loaded)
     {
         ClearErr();
         try
@@ -106,8 +106,8 @@ public class LocalDB : BaseDBOperator
             loaded = false;
             foreach (string rtId in (rtIds ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
             {
-                if (dgv(rtId)) continue;
-                dhl(rtId, -1, true);
+                if (IsTmpCached(rtId)) continue;
+                CacheTemplate(rtId, -1, true);
                 loaded = true;
             }
             return true;
@@ -123,7 +123,7 @@ public class LocalDB : BaseDBOperator
     public bool GetTmpHasConfiguredStds(string rtId, ref bool has)
     {
         bool loaded = false;
-        if (!dhg(rtId, ref loaded)) return false;
+        if (!PrepareTemplates(rtId, ref loaded)) return false;
         IESRecordset rs = m_oLocal.ExecQuery("select count(*) from ES_Rtfs where RtId=? and StdId<>0", Param("RtId", rtId));
         if (rs == null)
         {
@@ -142,7 +142,7 @@ public class LocalDB : BaseDBOperator
     }
 
     /// <summary>A local table: name with the columns that stand in the local database, its values and filters cleared when clear.</summary>
-    public BOTable dhr(string name, bool clear)
+    public BOTable GetLocalTable(string name, bool clear)
     {
         BOTable t = GetLocalTable(name);
         if (clear) t.ClearValuesAndFilter();
@@ -164,7 +164,7 @@ public class LocalDB : BaseDBOperator
     }
 
     /// <summary>A local table tableName with the fields of rs, not created yet.</summary>
-    public BOTable dhd(string tableName, IESRecordset rs)
+    public BOTable NewLocalTable(string tableName, IESRecordset rs)
     {
         BOTable t = new BOTable();
         t.Connect(m_oLocal);
@@ -174,7 +174,7 @@ public class LocalDB : BaseDBOperator
     }
 
     /// <summary>Writes the case row kk of the local table name: the rows of rs, or one empty row when rs is null.</summary>
-    public void dhq(string name, string kk, IESRecordset rs)
+    public void WriteCaseRow(string name, string kk, IESRecordset rs)
     {
         if (!Exists(name))
         {

@@ -10,7 +10,7 @@ public partial class cESM : BaseDBOperator {
     private String GetHiddenFldIds(int tId, bool    hiddenByDefaultFlds = false, string firstWiIdToReactivate = "", string rtId = "")
         {
             //查询
-            BOTable rfs = localDB.dhr("", true);
+            BOTable rfs = localDB.GetLocalTable("", true);
             rfs.Connect(localDba);
             rfs.SetFilter("TId", tId, "=", null, false);
             rfs.SetFilter("Hidden", 1, "=", null, false);
@@ -45,7 +45,7 @@ public partial class cESM : BaseDBOperator {
             string rtfIdsDefault = rfs.LinkFldValue("RtfId", "", ",");
             Pubfunc.f_setMinus(ref rtfIdsDefault, rtfIdsHidden, ',');
 
-            BOTable rtrs = localDB.dhr("", true);
+            BOTable rtrs = localDB.GetLocalTable("", true);
             rtrs.SetFilter("RtId", rtId, "=", null, false);
             if (!rtrs.GetList(false, "RtfId", "", false, 0, false))
             {
@@ -161,7 +161,7 @@ public partial class cESM : BaseDBOperator {
         private void InitDictValues(string rtId, string kk, string rtfIds)
         {
             BOTable ht = null;
-            ht = localDB.dhr("", true);
+            ht = localDB.GetLocalTable("", true);
             ht.SetFilter("RtId", rtId, "=", null, false);
             if (rtfIds != "*")
             {
@@ -217,7 +217,7 @@ public partial class cESM : BaseDBOperator {
                 ThrowError(rsDivTab.ErrInfo);
             }
             string stdIds = ht.LinkFldValue("StdId", "", ",");
-            BOTable bt = localDB.dhr("", true);
+            BOTable bt = localDB.GetLocalTable("", true);
             bt.SetFilterIn("StdId", stdIds, false, ',');
             if (!bt.GetList(false, "StdId,StdName,BuiltInId,DsType,Expr,DtId", "", false, 0, false))
             {
@@ -328,7 +328,7 @@ public partial class cESM : BaseDBOperator {
         private void abp(string rtId, string kk)
         {
             BOTable bt = null;
-            bt = localDB.dhr("", true);
+            bt = localDB.GetLocalTable("", true);
             bt.SetFilter("RtId", rtId, "=", null, false);
             bt.SetFilter("StdType", 12, "=", null, false);
             if (!bt.GetList(false, "RtfId,StdId", "", false, 0, false))
@@ -353,14 +353,14 @@ public partial class cESM : BaseDBOperator {
                 ThrowError(table.ErrInfo);
             }
             string stdIds = bt.LinkFldValue("StdId", "", ",");
-            BOTable t_dd = localDB.dhr("", true);
+            BOTable t_dd = localDB.GetLocalTable("", true);
             t_dd.SetFilterIn("StdId", stdIds, false, ',');
             if (!t_dd.GetList(false, "StdId,StdName,DsType,Expr,BuiltInId,DtId", "", false, 0, false))
             {
                 ThrowError(t_dd.ErrInfo);
             }
             if (t_dd.RecordNum == 0) { return; }
-            BOTable t_fc = localDB.dhr("", true);
+            BOTable t_fc = localDB.GetLocalTable("", true);
             t_fc.SetFilterIn("StdId", stdIds, false, ',');
             if (!t_fc.GetList(false, "StdId,ControlType,MaxOfRow,SplitChar", "", false, 0, false))
             {
@@ -472,9 +472,9 @@ public partial class cESM : BaseDBOperator {
                 ClearErr();
                 bool bLocalDBExisted = false;
                 int iIneedState = 0;
-                localDB.dhk(rtId, ref bLocalDBExisted, ref iIneedState, false);
+                localDB.CheckTmpVersion(rtId, ref bLocalDBExisted, ref iIneedState, false);
                 if (bLocalDBExisted)
-                    localDB.dhl(rtId, iIneedState, bLocalDBExisted);
+                    localDB.CacheTemplate(rtId, iIneedState, bLocalDBExisted);
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(localDba);
                 CESType_FilterRtTable filter = new CESType_FilterRtTable();
@@ -560,7 +560,7 @@ public partial class cESM : BaseDBOperator {
             {
                 ClearErr();
                 bool bLocalDBExisted = false;
-                if (!localDB.dhh(rtId, ref bLocalDBExisted)) { return false; }
+                if (!localDB.PrepareTemplate(rtId, ref bLocalDBExisted)) { return false; }
                 ESRtTableRepo rtTableRepo = new ESRtTableRepo();
                 rtTableRepo.Connect(localDba);
                 CESType_FilterRtTable filter = new CESType_FilterRtTable();

@@ -39,10 +39,10 @@ public partial class cESM : BaseDBOperator
             if (!item.Created)
             {
                 // Tables that are not created get no data copy. Only a simple one, outside an
-                // import, is handed to localDB.dhq under its T{id} name.
+                // import, is handed to localDB.WriteCaseRow under its T{id} name.
                 if (item.Style == CESEnum_TabStyle.simple && !isImport)
                 {
-                    localDB.dhq($"T{item.Id}", kk, null);
+                    localDB.WriteCaseRow($"T{item.Id}", kk, null);
                 }
             }
             else

@@ -791,7 +791,7 @@ using ESBasic;
         /// </summary>
         private string GetFldsHasAuth(int wftId)
         {
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("TId", wftId);
             oBo.SetFilter("Editable", 1);
@@ -864,7 +864,7 @@ using ESBasic;
                 return "";
             }
 
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             if (fldsHasAuth != "*")
@@ -919,7 +919,7 @@ using ESBasic;
                 return "";
             }
 
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             if (fldsHasAuth != "*")
@@ -979,7 +979,7 @@ using ESBasic;
         /// </summary>
         private void SaveLockAndHiddenInf()
         {
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", lockAndHiddenInf.RtId);
             if (!oBo.GetOne("IndexSpec"))
@@ -991,7 +991,7 @@ using ESBasic;
                 lockAndHiddenInf.IndexSpec = oBo.GetFldText("IndexSpec", 0);
             }
 
-            oBo = localDB.dhr("", true);
+            oBo = localDB.GetLocalTable("", true);
             oBo.JoinTrans(localDba);
             oBo.SetFilter("RtId", lockAndHiddenInf.RtId);
             oBo.SetFilter("TId", lockAndHiddenInf.TId);
@@ -1021,7 +1021,7 @@ using ESBasic;
         {
             if (lockAndHiddenInf.RtId == rtId && lockAndHiddenInf.TId == wftId) return;
 
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.ClearValuesAndFilter();
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilter("TId", wftId);
@@ -1049,7 +1049,7 @@ using ESBasic;
         /// <returns></returns>
         private string GetLockedFlds(string rtId, string fldsHasAuth)
         {
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.Connect(localDba);
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilter("Locked", 1);
@@ -1120,7 +1120,7 @@ using ESBasic;
                 return "";
             }
 
-            BOTable oBo = localDB.dhr("", true);
+            BOTable oBo = localDB.GetLocalTable("", true);
             oBo.SetFilter("RtId", rtId);
             oBo.SetFilterIn("RtfId", rtf_str, false, ',');
             if (!oBo.GetList(false, "RttId,RtfId", "RttId"))

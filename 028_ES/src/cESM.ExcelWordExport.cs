@@ -45,7 +45,7 @@ using CLDBCommon;
                 cTmpRepo tmpRepo = new cTmpRepo();
                 tmpRepo.Connect(m_oConnState, "", "");
                 tmpRepo.PrepareLocalTemplate(localDB, destRtId, ref tmpStr, ref tmpStr, ref tmpStr, CESEnum_fileFormat.xls, true);
-                localDB.dgs();
+                localDB.ClearCaseTables();
             }
             curRtTables = GetRtTables(destRtId);
 
@@ -388,9 +388,9 @@ using CLDBCommon;
                 ThrowError(rts.ErrInfo);
             }
             bool rtsIsAttach = false;
-            // When dhh returns false, nothing is written; when rtsIsAttach is set, each
+            // When PrepareTemplate returns false, nothing is written; when rtsIsAttach is set, each
             // destination table is first bound to localDba via ctr.
-            if (!localDB.dhh(krr.RtIdDest, ref rtsIsAttach))
+            if (!localDB.PrepareTemplate(krr.RtIdDest, ref rtsIsAttach))
             {
                 return;
             }

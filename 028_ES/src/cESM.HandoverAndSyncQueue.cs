@@ -700,7 +700,7 @@ public partial class cESM : BaseDBOperator
         // The steps run in this order and end with a commit of localDba. A failed commit is raised with
         // localDba's own description.
         InitLockAndHiddenInf(rtId, 1, wftId, false);
-        localDB.dgs();
+        localDB.ClearCaseTables();
 
         LoadCaseTables(id, rtId, rcId, wiId, false, false);
 

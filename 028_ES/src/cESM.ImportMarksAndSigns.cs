@@ -441,7 +441,7 @@ using System.Security.Cryptography;
             ClearErr();
             try
             {
-                localDB.dgu(m_oConnState, m_sLocalDbKey);
+                localDB.OpenLocalDB(m_oConnState, m_sLocalDbKey);
                 return true;
             }
             catch (Exception ex)

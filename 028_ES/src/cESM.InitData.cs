@@ -869,7 +869,7 @@ using ESCore;
 			cTmpRepo.PrepareLocalTemplate(this.localDB, rtId);
 			this.ada();
 			this.EnsureRuleAgent();
-			this.localDB.dgs();
+			this.localDB.ClearCaseTables();
 			this.lockAndHiddenInf.RtId = rtId;
 			this.SaveLockAndHiddenInf();
 			this.curRtTables = this.GetRtTables(rtId);

@@ -72,7 +72,7 @@ using Newtonsoft.Json;
             EsBarcode.BarcodeHelper barCodeHelper = new EsBarcode.BarcodeHelper();
 
             int recNo, colNo, rn = 0, cn = 0;
-            BOTable tab = this.localDB.dhr("case_pic", true);
+            BOTable tab = this.localDB.GetLocalTable("case_pic", true);
             int ii = 0;
             BOTable rsBll = rttOfFld.GetBOTable();
             rsBll.Connect(localDba);
@@ -326,7 +326,7 @@ using Newtonsoft.Json;
                 // No matching rows means nothing to update, which counts as success.
                 if (rs.eof) return true;
                 Int32 recNo = 0, colNo = 0, rn = 0, cn = 0;
-                BOTable tab = this.localDB.dhr("case_pic", true);
+                BOTable tab = this.localDB.GetLocalTable("case_pic", true);
                 int ii = 0;
                 BOTable rsBll = rt.GetBOTable();
                 rsBll.Connect(localDba);
@@ -423,7 +423,7 @@ using Newtonsoft.Json;
                 if (rs.eof) return true;
 
                 Int32 recNo = 0, colNo = 0, rn = 0, cn = 0;
-                BOTable tab = this.localDB.dhr("case_pic", true);
+                BOTable tab = this.localDB.GetLocalTable("case_pic", true);
                 BOTable rsBll = rt.GetBOTable();
                 rsBll.Connect(localDba);
                 while (!rs.eof)

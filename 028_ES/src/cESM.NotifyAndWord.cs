@@ -173,7 +173,7 @@ public partial class cESM : BaseDBOperator
                 this.FindPicLinkSpecialFlds(ref hasPicLink, ref hasFile, ref hasNote, true);
                 // Restored immediately, so only GetAutoStdId sees rtts through curRtTables.
                 this.curRtTables = save1;
-                BOTable picTable = this.localDB.dhr("case_pic", true);
+                BOTable picTable = this.localDB.GetLocalTable("case_pic", true);
                 picTable.Connect(this.localDba);
                 foreach (ESRtTable rtt in rtts)
                 {
@@ -348,7 +348,7 @@ public partial class cESM : BaseDBOperator
                 return true;
             }
             //必须清空写入的表，否则跨表的SQL，因数据问题结果可能会变。
-            this.localDB.dgs();
+            this.localDB.ClearCaseTables();
             IDBAccessor dba = new IDBAccessor();
 
             string exportType;

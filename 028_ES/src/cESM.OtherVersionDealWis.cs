@@ -34,7 +34,7 @@ public partial class cESM : BaseDBOperator
 		CheckWfTemplateActionPerm(rtId, curOperator.UserId, tId);
 		// Required fields are checked only for items in the saved state or marked as first.
 		bool toCheckRequired = cWorkItem.State1 == CESEnum_wiState1.wiState_Save || cWorkItem.First == 1;
-		localDB.dgs();
+		localDB.ClearCaseTables();
 		curRtTables = GetRtTablesAndRtfs(rtId);
 		List<AutoValueFld> querySets = GetQuerySetForSearch(rtId, lockAndHiddenInf.QuerySetSearch, true);
 		Dictionary<int, string> dictionary = new Dictionary<int, string>();

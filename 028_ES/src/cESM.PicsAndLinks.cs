@@ -19,7 +19,7 @@ public partial class cESM : BaseDBOperator {
 		dbTmp1.PrepareLocalTemplate(localDB, sUnionId_);
 		ada();
 		EnsureRuleAgent();
-		localDB.dgs();
+		localDB.ClearCaseTables();
 		lockAndHiddenInf.RtId = sUnionId_;
 		SaveLockAndHiddenInf();
 		//取得联增数据所属的模板

@@ -769,7 +769,7 @@ using System.Collections.Generic;
             {
                 return rtTablesCache[rtId];
             }
-            if (!localDB.dgv(rtId))
+            if (!localDB.IsTmpCached(rtId))
             {
                 cTmpRepo tmp = new cTmpRepo(m_oConnState, "", "");
                 tmp.PrepareLocalTemplate(localDB, rtId);

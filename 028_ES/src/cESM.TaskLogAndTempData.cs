@@ -281,7 +281,7 @@ public partial class cESM: BaseDBOperator
     {
         bool isHis = false;
 
-        this.localDB.dhg(rtId, ref isHis);
+        this.localDB.PrepareTemplates(rtId, ref isHis);
 
         ESRtTableRepo oRtRepo = new ESRtTableRepo();
         ESRtTables rts = oRtRepo.GetAll_Local(rtId, this.localDba, CESEnum_TabStyle.unknown, false, false, false);

@@ -516,7 +516,7 @@ public partial class cESM : BaseDBOperator
         BOTable tab;
         if (!tempTableCache.ContainsKey(tableName))
         {
-            tab = localDB.dhd(tableName, rs);
+            tab = localDB.NewLocalTable(tableName, rs);
             tab.JoinTrans(localDba);
             tab.AddField("kk", CLDBCommon.ESDataTypes.esdtText, "", "");
             tab.AddField("RcId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, true);

@@ -102,7 +102,7 @@ public partial class cESM : BaseDBOperator
             }
             int uId = curOperator.UserId;
             InitLockAndHiddenInf(rtId, uId, oWi.TId, false);
-            localDB.dgs();
+            localDB.ClearCaseTables();
             curRtTables = GetRtTables(rtId);
             // The fields the client gave a value for are not searched again.
             List<AutoValueFld> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);

@@ -670,7 +670,7 @@ using CLDBCommon;
                 }
                 int tId = oWi.TId;
                 InitLockAndHiddenInf(rtId, uId, tId, false);
-                localDB.dgs();
+                localDB.ClearCaseTables();
                 curRtTables = GetRtTables(rtId);
                 List<AutoValueFld> flds = GetFldStds(rtId, lockAndHiddenInf.FldsHasAuth, true);
                 //flds为回退数据集的所有字段
@@ -849,21 +849,21 @@ using CLDBCommon;
             try
             {
                 ClearErr();
-                // With checkVersion, dhl runs only when dhk sets recached; otherwise dhl always
+                // With checkVersion, CacheTemplate runs only when CheckTmpVersion sets recached; otherwise CacheTemplate always
                 // runs with -1 as the version.
                 if (checkVersion)
                 {
                     bool recached = false;
                     int tmpCachedVer = 0;
-                    localDB.dhk(rtId, ref recached, ref tmpCachedVer, false);
+                    localDB.CheckTmpVersion(rtId, ref recached, ref tmpCachedVer, false);
                     if (recached)
                     {
-                        localDB.dhl(rtId, tmpCachedVer, recached);
+                        localDB.CacheTemplate(rtId, tmpCachedVer, recached);
                     }
                 }
                 else
                 {
-                    localDB.dhl(rtId, -1, true);
+                    localDB.CacheTemplate(rtId, -1, true);
                 }
                 return true;
             }

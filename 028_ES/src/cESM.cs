@@ -28,7 +28,7 @@ public partial class cESM : BaseDBOperator
             // Returns "" instead of throwing before a local database has been attached.
             if (localDB == null)
                 return "";
-            return localDB.hlz;
+            return localDB.LocalDbKey;
         }
     }
     
@@ -58,7 +58,7 @@ public partial class cESM : BaseDBOperator
         if (!string.IsNullOrEmpty(m_sLocalDbKey))
         {
             localDba = DBHelper.CreateDba2Local(m_sLocalDbKey, "");
-            localDB.dgt(st, m_sLocalDbKey);
+            localDB.AttachLocalDB(st, m_sLocalDbKey);
         }
         // For a session connection, the operator must exist as a user in the target database. For
         // a static connection, the user id is taken directly from the login info.

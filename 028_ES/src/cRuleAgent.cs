@@ -80,7 +80,7 @@ public class cRuleAgent:BaseDBOperator
         base.Connect(st, otherDB, localDbKey, "");
         if (string.IsNullOrEmpty(m_sLocalDbKey) == false)
         {
-            m_oLocalDB.dgt(st, m_sLocalDbKey);
+            m_oLocalDB.AttachLocalDB(st, m_sLocalDbKey);
         }
     }
 

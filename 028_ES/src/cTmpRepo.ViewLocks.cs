@@ -33,7 +33,7 @@ public partial class cTmpRepo : cBORepo
         m_localDba = pLdb.Dba;
         // When this returns false, nothing further is prepared. makeView is set here and decides
         // whether view tables are built below.
-        if (!pLdb.dhg(pRtIDs,ref makeView)) return;
+        if (!pLdb.PrepareTemplates(pRtIDs,ref makeView)) return;
 
         //获取及生成wps模板文件到本地临时目录（中间步骤，不作为预览wps返回）
         if (DBHelper.NeedDownLoadXlsFile(m_oConnState) && !pNoDownload)

@@ -86,8 +86,8 @@ namespace ES_Tests
         }
 
         // Blocked: cESM.CaseNew and CaseOpen keep the template's lock and hidden fields in local tables
-        // (InitLockAndHiddenInf, SaveLockAndHiddenInf: yn.dhr) whose names the code hides (empty strings).
-        [Fact(Skip = "cESM's local table names are hidden (yn.dhr(\"\", ...)): see the README")]
+        // (InitLockAndHiddenInf, SaveLockAndHiddenInf: localDB.GetLocalTable) whose names the code hides (empty strings).
+        [Fact(Skip = "cESM's local table names are hidden (localDB.GetLocalTable(\"\", ...)): see the README")]
         public void CaseIsCreatedSavedAndReopened()
         {
             ESUser u = db.NewUser("Pw-12345");

@@ -100,9 +100,9 @@ namespace ES_Tests
             // The template copied into the session's local database, where the process reads its workflow.
             string key = db.Unique("local");
             LocalDB local = new LocalDB();
-            local.dgt(db.As(u), key);
+            local.AttachLocalDB(db.As(u), key);
             bool loaded = false;
-            Assert.True(local.dhg(t.RtId, ref loaded), local.ErrDescription);
+            Assert.True(local.PrepareTemplates(t.RtId, ref loaded), local.ErrDescription);
 
             cProcInstRepo procs = new cProcInstRepo();
             procs.Connect(db.As(u), "", key);

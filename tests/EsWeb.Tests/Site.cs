@@ -110,9 +110,9 @@ namespace EsWeb.Tests
 
             string key = Unique("local");
             var local = new LocalDB();
-            local.dgt(As(u), key);
+            local.AttachLocalDB(As(u), key);
             bool loaded = false;
-            Assert.True(local.dhg(t.RtId, ref loaded), local.ErrDescription);
+            Assert.True(local.PrepareTemplates(t.RtId, ref loaded), local.ErrDescription);
             var procs = new cProcInstRepo();
             procs.Connect(As(u), "", key);
             var starter = new CESType_RcOperator();

@@ -30,7 +30,7 @@ namespace EsWeb.Tests
             Assert.Contains(wiId, todo.ToString());
 
             // Dealing it runs cESM.DealWis, which stops at cESM's hidden case tables: the step's editable fields
-            // stand in a table whose name the code leaves empty (GetFldsHasAuth: yn.dhr("", true)).
+            // stand in a table whose name the code leaves empty (GetFldsHasAuth: localDB.GetLocalTable("", true)).
             JObject dealt = web.PostJson("api/Wi/DoWis", new { RtId = t.RtId, Items = new[] { new { RcId = rcId, WiId = wiId } } });
             Assert.Contains("table ''", (string)dealt["msg"]);
 
