@@ -10,7 +10,7 @@ public partial class cESM : BaseDBOperator
 {
     #region 业务逻辑：自动流程
 
-    private bool adu(ref bool bInTrans, string sInfo)
+    private bool CommitCaseTrans(ref bool bInTrans, string sInfo)
     {
         if (!CommitTrans(ref bInTrans))
         {
@@ -692,11 +692,11 @@ public partial class cESM : BaseDBOperator
         ClearErr();
         try
         {
-            ada();
-            adb();
+            ResetCaseState();
+            ClearRuleCaches();
             BeginTrans(ref bInTrans);
 
-            btmpData = acz();
+            btmpData = BeginPicBatch();
 
             cWorkItemRepo cwirepo = new cWorkItemRepo();
             cwirepo.JoinTrans(this);
@@ -751,10 +751,10 @@ public partial class cESM : BaseDBOperator
 
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
 
-                if (adt())
+                if (CanSendToFw())
                 {
                     string empty = string.Empty;
-                    aex(empty, delWiIds);
+                    QueueFwNotice(empty, delWiIds);
                 }
 
                 return true;

@@ -325,7 +325,7 @@ public partial class cESM : BaseDBOperator {
             }
         }
         /*包装控件维护*/
-        private void abp(string rtId, string kk)
+        private void FillFormControls(string rtId, string kk)
         {
             BOTable bt = null;
             bt = localDB.GetLocalTable("", true);

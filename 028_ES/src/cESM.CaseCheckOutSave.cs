@@ -6,7 +6,7 @@ using ESCore3.Public;
 
 public partial class cESM : BaseDBOperator
 {
-    private bool adj(string rtId, string key, ref string file, string option)
+    private bool GetSavedCaseFile(string rtId, string key, ref string file, string option)
     {
         BOTable bOTable = new BOTable();
         bOTable.Connect(localDba);
@@ -623,8 +623,8 @@ public partial class cESM : BaseDBOperator
             ClearErr();
             int num2 = PerFormance.Count(ref m_oConnState, m_oConnState.db, rtId, (userId == 0) ? curOperator.UserId : userId);
             bool flag3 = !string.IsNullOrEmpty(wiId);
-            ada();
-            adb();
+            ResetCaseState();
+            ClearRuleCaches();
             flag = casePicRepo.cak();
             curRtTables = GetRtTables(rtId);
             SetLockAndHiddenInf(rtId, wftId);
@@ -709,7 +709,7 @@ public partial class cESM : BaseDBOperator
             {
                 // If the commit step fails after casePicRepo.cak began, casePicRepo.ClearBatch is called before returning
                 // false.
-                if (!adu(ref flag2, kk))
+                if (!CommitCaseTrans(ref flag2, kk))
                 {
                     if (flag)
                     {
@@ -732,11 +732,11 @@ public partial class cESM : BaseDBOperator
                 {
                     cIMA.SendMsgNotify(st, msgOp);
                 }
-                if (flag3 && adt())
+                if (flag3 && CanSendToFw())
                 {
                     string text2 = wiIds;
                     Pubfunc.f_appItemToList(wiId, ref text2);
-                    aex(text2, wiId);
+                    QueueFwNotice(text2, wiId);
                 }
                 // Tables listed in BigTableHasAutoId are reloaded from the database after the
                 // commit, so the working copy picks up generated auto ids. Mark is then set to 1
@@ -812,7 +812,7 @@ public partial class cESM : BaseDBOperator
     }
 
 
-    private bool adt()
+    private bool CanSendToFw()
     {
         // The result is true when fwSetting is null, or when both FWSyscode and FWUrl are set.
         return
@@ -832,7 +832,7 @@ public partial class cESM : BaseDBOperator
         try
         {
             BeginTrans(ref flag);
-            if (!adu(ref flag, kk))
+            if (!CommitCaseTrans(ref flag, kk))
             {
                 return false;
             }
@@ -840,9 +840,9 @@ public partial class cESM : BaseDBOperator
             {
                 return false;
             }
-            if (adt())
+            if (CanSendToFw())
             {
-                aex(wiIds, wiIds);
+                QueueFwNotice(wiIds, wiIds);
             }
             casePicRepo.ApplyDelete();
             casePicRepo.EndBatch();

@@ -477,7 +477,7 @@ using ESBasic;
             ref bool logoutAfterCommit, int userId = 0, string fromRcId = "", bool onlyShowCompletedFlds = false)
         {
             ClearErr();
-            adb();
+            ClearRuleCaches();
             ClearLockAndHiddenInf();
 
             bool bTrans = false;
@@ -581,7 +581,7 @@ using ESBasic;
                     FillAutoValuesAndDicts(rtId, kk, oUser.UserId, lockAndHiddenInf.FldsHasAuth, m_oConnState.loginInfo.sesId, rcId, ref changedFlds, wiId);
                 }
 
-                abp(rtId, kk);
+                FillFormControls(rtId, kk);
 
 
                 lockFlds = this.GetLockedFlds(rtId, lockAndHiddenInf.FldsHasAuth);

@@ -31,9 +31,9 @@ using CLDBCommon;
             if (string.IsNullOrEmpty(rcIds)) return true;
             if (!inTrans)
             {
-                adb();
-                ada();
-                acz();
+                ClearRuleCaches();
+                ResetCaseState();
+                BeginPicBatch();
             }
             ESRtTables rts = GetRtTables(rtId);
             ESRtTableRepo esrep = new ESRtTableRepo();
@@ -198,7 +198,7 @@ using CLDBCommon;
             if (string.IsNullOrEmpty(rcIds)) return true;
             if (!inTrans)
             {
-                acz();
+                BeginPicBatch();
             }
             ESRtTables rts = GetWordRtTables(rtId);
             ESRtTableRepo esrep = new ESRtTableRepo();
@@ -435,10 +435,10 @@ using CLDBCommon;
                 // rulesCache is packed once after the reversal, so it is cleared first to avoid packing
                 // rules left from an earlier call.
                 rulesCache.Clear();
-                ada();
+                ResetCaseState();
                 // The return value decides whether the casePicRepo batch is applied on success and cleared
                 // on failure.
-                singleStep = acz();
+                singleStep = BeginPicBatch();
                 BeginTrans(ref flag);
                 if (undoAllNextSteps)
                 {
@@ -481,7 +481,7 @@ using CLDBCommon;
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
                     // Runs only after a successful commit. The download list is delWiIds plus
                     // wiId, e.g. "7,9" and "5" give "7,9,5".
-                    aex(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
+                    QueueFwNotice(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
                 }
                 return fh;
             }
@@ -762,8 +762,8 @@ using CLDBCommon;
         public bool CaseOpen(ref cOpenResult result, string rcId, bool readOnly, string wiId = "", bool noCheckAuth = false, bool noError = false, bool getFile = false, string localPath = "", bool onlyShowCompletedFlds = false, bool IgnoreNfsErr = false, bool enableShareDoc = false, bool forExport = false)
         {
             this.ClearErr();
-            this.adb();
-            ada();
+            this.ClearRuleCaches();
+            ResetCaseState();
             // A user id of 0 is refused unless authorization checks are turned off.
             if ((!noCheckAuth) && this.curOperator.UserId == 0) ThrowError( 53168);
             // The counter started here is closed in the finally block with the record's rtId, so
@@ -926,7 +926,7 @@ using CLDBCommon;
                     // The stored file may come back under another name through jfilename, so the
                     // path is rebuilt. Without a stored file, the template from getModel is copied
                     // in its place.
-                    if(adj(kh, rcId, ref jfilename, fb))
+                    if(GetSavedCaseFile(kh, rcId, ref jfilename, fb))
                     {
                         jfilepath = fb + Path.DirectorySeparatorChar + jfilename;
                         result.withFile = true;
@@ -948,7 +948,7 @@ using CLDBCommon;
                 {
                     FillAutoValuesAndDicts(kh, ki, this.curOperator.UserId,lockAndHiddenInf.FldsHasAuth , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
-                abp(result.rtId, result.kk);
+                FillFormControls(result.rtId, result.kk);
 
                 // Picture and link failures set nfsErr and abort the open unless IgnoreNfsErr is
                 // set. The link copy never passes forExport.

@@ -65,7 +65,7 @@ using CLDBCommon;
             }
 
             Dictionary<string, CaseGroup> kBfs = new Dictionary<string, CaseGroup>();
-            acx(krr, ruleId, connCacheId, ref kBfs, recSrc);
+            GroupNewCaseRows(krr, ruleId, connCacheId, ref kBfs, recSrc);
 
             // No groups means nothing to save; returning here reserves no ids.
             if (kBfs.Count == 0)

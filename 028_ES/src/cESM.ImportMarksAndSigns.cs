@@ -877,7 +877,7 @@ using System.Security.Cryptography;
                     irs = localDba.ExecQuery(sql, p);
                     if (!irs.eof)
                     {
-                        aet(cr, rtId, rcId, rtt.Style, rtf, irs, fl, rtt);
+                        CreateBarcodePic(cr, rtId, rcId, rtt.Style, rtf, irs, fl, rtt);
                     }
                 }
             }

@@ -805,16 +805,16 @@ using ESCore;
 							{
 								cIMA.SendMsgNotify(this.st, this.msgOp);
 							}
-							bool flag64 = this.adt();
+							bool flag64 = this.CanSendToFw();
 							if (flag64)
 							{
-								this.aex(text20, "");
+								this.QueueFwNotice(text20, "");
 							}
 							result = flag63;
 							return result;
 						}
 						this.BeginTrans(ref flag);
-						this.aeq(attribute, text21, cRcOperators, ref ruleNewCaseRcIds);
+						this.SaveUnionCases(attribute, text21, cRcOperators, ref ruleNewCaseRcIds);
 						bool flag65 = this.CommitTrans(ref flag);
 						if (flag65)
 						{
@@ -867,7 +867,7 @@ using ESCore;
 			cTmpRepo cTmpRepo = new cTmpRepo();
 			cTmpRepo.Connect(this.m_oConnState, "", "");
 			cTmpRepo.PrepareLocalTemplate(this.localDB, rtId);
-			this.ada();
+			this.ResetCaseState();
 			this.EnsureRuleAgent();
 			this.localDB.ClearCaseTables();
 			this.lockAndHiddenInf.RtId = rtId;
@@ -903,7 +903,7 @@ using ESCore;
 				{
 					turnoverOpUid = this.curOperator.UserId;
 				}
-				this.aeh(text2, rtId, text, oprc, turnoverOpUid, "", null);
+				this.LoadCaseAndPreset(text2, rtId, text, oprc, turnoverOpUid, "", null);
 				this.SaveCase(text2, rtId, text, ref saveResult, skipCheckWorkFlowRights, oprc, wfRightsParam, "", skipCheckWorkFlowRights, turnoverOpUid, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);
 				// Newly created work item ids are appended to the same wiIds list that supplied
 				// the input ids.

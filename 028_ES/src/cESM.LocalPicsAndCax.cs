@@ -9,7 +9,7 @@ using Newtonsoft.Json;
     public partial class cESM : BaseDBOperator
     {
   
-        private void aet(string currKk, string repId, string no, CESEnum_TabStyle styleOfTab, ESRtField fieldOfRtFld,
+        private void CreateBarcodePic(string currKk, string repId, string no, CESEnum_TabStyle styleOfTab, ESRtField fieldOfRtFld,
     CLDBCommon.IESRecordset rsOfPara, string picSize, ESRtTable rttOfFld)
         {
             // An empty parameter set returns before the barcode definition is loaded, so nothing

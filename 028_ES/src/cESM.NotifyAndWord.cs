@@ -20,7 +20,7 @@ public partial class cESM : BaseDBOperator
 
 
 
-    private void aex(string appId, string todoWis)
+    private void QueueFwNotice(string appId, string todoWis)
     {
         if (string.IsNullOrEmpty(appId) && string.IsNullOrEmpty(todoWis))
         {
@@ -29,7 +29,7 @@ public partial class cESM : BaseDBOperator
 
         string rtIds = "";
         string users = "";   //待办用户
-        // aew fills rtIds and users through ref. If either stays empty, no notification is queued.
+        // LoadFrameworkSetting fills rtIds and users through ref. If either stays empty, no notification is queued.
         LoadFrameworkSetting(ref rtIds, ref users);
         if (string.IsNullOrEmpty(rtIds) || string.IsNullOrEmpty(users))
         {
@@ -84,7 +84,7 @@ public partial class cESM : BaseDBOperator
         esMsg.MsgInfo.Body = fw.NotifyId.ToString();
         cIMA.SendMsgNotify(this.st, esMsg);
     }
-    private void aex(string addAppId, string updateAppId, string todoWis)
+    private void QueueFwNotice(string addAppId, string updateAppId, string todoWis)
     {
         if (string.IsNullOrEmpty(addAppId) && string.IsNullOrEmpty(updateAppId) && string.IsNullOrEmpty(todoWis))
         {
@@ -718,7 +718,7 @@ public partial class cESM : BaseDBOperator
     #region 单机分发的附属函数
    
 
-    private void aez(string sub)
+    private void SaveLocalDBAs(string sub)
     {
         this.localDB.CopyDBToFile(AppDomain.CurrentDomain.BaseDirectory + sub);
     }

@@ -10,14 +10,14 @@ using ICSharpCode.SharpZipLib.Zip;
  */
 public partial class cESM : BaseDBOperator {
 
-	private void aeq(string sUnionId_, string rcIdsCompare, cRcOperators sciOpUsers, ref string delRc_) {
+	private void SaveUnionCases(string sUnionId_, string rcIdsCompare, cRcOperators sciOpUsers, ref string delRc_) {
 		//新建一个临时库
 		cTmpRepo dbTmp1 = new cTmpRepo();
 		// The temporary repository is filled from the union ID before the merge templates are
 		// resolved.
 		dbTmp1.Connect(m_oConnState, "", "");
 		dbTmp1.PrepareLocalTemplate(localDB, sUnionId_);
-		ada();
+		ResetCaseState();
 		EnsureRuleAgent();
 		localDB.ClearCaseTables();
 		lockAndHiddenInf.RtId = sUnionId_;
@@ -48,7 +48,7 @@ public partial class cESM : BaseDBOperator {
 			}
 
 			//添加记录到临时表
-			aeh(sCurRcid1, sUnionId_, sCurRcid, "", iId, "", tRts);
+			LoadCaseAndPreset(sCurRcid1, sUnionId_, sCurRcid, "", iId, "", tRts);
 
 			//提交联增操作
 			SaveCase(sCurRcid1, sUnionId_, sCurRcid, ref oRs, false, "", 0, "", false, iId, "", false, false, false, false, false, "", "", Enum_AutoCommitType.None);

@@ -372,8 +372,8 @@ using System.Collections.Generic;
         /// <summary>本地执行选择的规则</summary>
         public bool ExecURules(cRules rules, string rtId, string rcId, ref string openIds, ref string openWordFiles, ref string reSaveRcIds, string kk = "", int wftId = 0, string wftName = "", string fileName = "")
         {
-            ada();
-            adb();
+            ResetCaseState();
+            ClearRuleCaches();
             int userId = curOperator.UserId;
             curRtTables = GetRtTables(rtId);
             EnsureRuleAgent();
@@ -384,9 +384,9 @@ using System.Collections.Generic;
             ResetMsgOp();
             try
             {
-                // acz runs before the transaction starts; its result decides whether pictures are
+                // BeginPicBatch runs before the transaction starts; its result decides whether pictures are
                 // uploaded after a successful commit.
-                hasPics = acz();
+                hasPics = BeginPicBatch();
                 BeginTrans(ref inTrans);
                 string msg = "";
                 cSaveResult saveResult = new cSaveResult();
@@ -432,10 +432,10 @@ using System.Collections.Generic;
                         cIMA.SendMsgNotify(st, msgOp);
                     }
                     // 产生流转
-                    if (adt())
+                    if (CanSendToFw())
                     {
                         Pubfunc.f_appItemToList(saveResult.newNormalWiIds, ref wiIds, ",", false);
-                        aex(wiIds, wiIds);
+                        QueueFwNotice(wiIds, wiIds);
                     }
                     if (hasPics)
                     {
@@ -577,7 +577,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleWebApiWriter)
                             {
-                                acq(rs, rule.RuleId, false, rcId, dataIn);
+                                ExecWebApiRule(rs, rule.RuleId, false, rcId, dataIn);
                             }
                             // Creating or deleting cases changes the data, so the cached tables
                             // are reloaded only if they were already loaded, and the agent is

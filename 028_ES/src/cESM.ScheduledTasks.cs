@@ -165,7 +165,7 @@ public partial class cESM : BaseDBOperator
                                     this.sharedRuleAgent.ClearUserInfo();
                                 }
                             }
-                            aeh(sWiIds, sKey, sRcId, sWiId, iUserId, sAutoCommitData);
+                            LoadCaseAndPreset(sWiIds, sKey, sRcId, sWiId, iUserId, sAutoCommitData);
 
                             if (bExeRQ)
                             {
@@ -224,7 +224,7 @@ public partial class cESM : BaseDBOperator
                             {
                                 // Each successful task is committed on its own, so one later
                                 // failure cannot undo tasks that were already submitted.
-                                bool blnRet1 = adu(ref bTrans, sWiIds);
+                                bool blnRet1 = CommitCaseTrans(ref bTrans, sWiIds);
                                 if (!blnRet1)
                                 {
                                     CLDBCommon.IDBAccessor tmpDba = DBHelper.CreateDba(this.st, "");
@@ -264,7 +264,7 @@ public partial class cESM : BaseDBOperator
 
                 // This commits whatever the last pass left open. If it fails, the method returns
                 // false at once, before any message is sent.
-                blnRet = adu(ref bTrans, sWiIds);
+                blnRet = CommitCaseTrans(ref bTrans, sWiIds);
                 if (!blnRet)
                 {
                     return false;
@@ -426,7 +426,7 @@ public partial class cESM : BaseDBOperator
                 if (eact == Enum_AutoCommitType.ByCond)
                 {
                     // int.Parse throws if no user was found, because nom1999 is then empty.
-                    aeh(W1, T1, R1, W1, int.Parse(nom1999));
+                    LoadCaseAndPreset(W1, T1, R1, W1, int.Parse(nom1999));
                     var agent = new cRuleAgent();
                     agent.Connect(this.m_oConnState, "", this.m_sLocalDbKey);
                     agent.InitForApp(T1, int.Parse(nom1999), R1, W1, tName, null, null, true);
@@ -566,7 +566,7 @@ public partial class cESM : BaseDBOperator
         ruleAgent.Reset();
     }
 
-    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, Dictionary<int, string> vals, List<AutoValueFld> stdList, bool isImport)
+    private void LoadCaseAndPreset(string kk, string rtId, string rcId, string wiId, int userId, Dictionary<int, string> vals, List<AutoValueFld> stdList, bool isImport)
     {
         // The field values (field id -> value) go in as the autoCommit data's Id/v elements.
         XmlDocument doc = new XmlDocument();
@@ -578,10 +578,10 @@ public partial class cESM : BaseDBOperator
             data.SetAttribute("v", kv.Value);
             doc.DocumentElement.AppendChild(data);
         }
-        aeh(kk, rtId, rcId, wiId, userId, vals.Count > 0 ? doc.OuterXml : "", stdList, isImport);
+        LoadCaseAndPreset(kk, rtId, rcId, wiId, userId, vals.Count > 0 ? doc.OuterXml : "", stdList, isImport);
     }
 
-    private void aeh(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<AutoValueFld> stdList = null, bool isImport = false)
+    private void LoadCaseAndPreset(string kk, string rtId, string rcId, string wiId, int userId, string autoCommitData = "", List<AutoValueFld> stdList = null, bool isImport = false)
     {
         curRtTables = GetRtTables(rtId);
         LoadCaseTables(kk, rtId, rcId, wiId, isImport);
@@ -815,7 +815,7 @@ public partial class cESM : BaseDBOperator
                         && !string.IsNullOrEmpty(objESM.fwSetting.FWUrl)
                         ))
                 {
-                    objESM.aex(sIds, sIds);
+                    objESM.QueueFwNotice(sIds, sIds);
                 }
 
                 // This message is sent only when at least one work item was submitted.

@@ -22,7 +22,7 @@ using NPOI.SS.UserModel.Helpers;
 public partial class cESM : BaseDBOperator
 {
     #region - 内部函数 -
-    internal void acq(IESRecordset rs, string webApiId, Boolean isReq, string id_value, Enum_DataIn dataIn = Enum_DataIn.eDataInLocalDB)
+    internal void ExecWebApiRule(IESRecordset rs, string webApiId, Boolean isReq, string id_value, Enum_DataIn dataIn = Enum_DataIn.eDataInLocalDB)
     {
         string tableName = webApiId;
         BOTable bt = null;
@@ -538,7 +538,7 @@ public partial class cESM : BaseDBOperator
         }
         return tab;
     }
-    private void acx(cRuleNewCase mi, string tableName, int webApiId, ref Dictionary<string, cESM.CaseGroup> tbIds, BOTable rs)
+    private void GroupNewCaseRows(cRuleNewCase mi, string tableName, int webApiId, ref Dictionary<string, cESM.CaseGroup> tbIds, BOTable rs)
     {
         string rtf;
         //条件：只要有一个RT是横向表，那么以横向表所在行的ID为表的KK，否则取全局唯一的kk
@@ -748,7 +748,7 @@ public partial class cESM : BaseDBOperator
             bool result = this.CommitTrans(ref bTheTransIsOk);
             if (result)
             {
-                this.aex("", tasksString, tasksString);//这里忽略掉同步队列错误
+                this.QueueFwNotice("", tasksString, tasksString);//这里忽略掉同步队列错误
             }
             return result;
         }
@@ -782,7 +782,7 @@ public partial class cESM : BaseDBOperator
 
         if (!inTrans)
         {
-            acz();
+            BeginPicBatch();
         }
         #region - 批处理 -
         //是否启用事务
@@ -790,8 +790,8 @@ public partial class cESM : BaseDBOperator
         this.ClearErr();
         if (!inTrans)
         {
-            this.ada();
-            this.adb();
+            this.ResetCaseState();
+            this.ClearRuleCaches();
         }
         try
         {
@@ -831,9 +831,9 @@ public partial class cESM : BaseDBOperator
                 this.casePicRepo.ApplyDelete();
                 this.casePicRepo.EndBatch();
                 cIMA.SendMsgNotify(st, CESEnum_IMesop.esopDelWi);
-                if (this.adt())
+                if (this.CanSendToFw())
                 {
-                    this.aex("", delWiIds);
+                    this.QueueFwNotice("", delWiIds);
                 }
             }
             return result;
@@ -925,7 +925,7 @@ public partial class cESM : BaseDBOperator
             }
         }
     }
-    private Boolean acz()
+    private Boolean BeginPicBatch()
     {
         Boolean result = casePicRepo.cak();
         if (result)
@@ -935,7 +935,7 @@ public partial class cESM : BaseDBOperator
         }
         return result;
     }
-    private void ada()
+    private void ResetCaseState()
     {
         rulesCache.Clear();
         rtTablesCache.Clear();
@@ -946,7 +946,7 @@ public partial class cESM : BaseDBOperator
         delState.Clear();
         procInstRepo.gxp.Clear();
     }
-    private void adb()
+    private void ClearRuleCaches()
     {
         tempTableCache.Clear();
         newCaseRuleCache.Clear();

@@ -79,8 +79,8 @@ public partial class cESM : BaseDBOperator
     /// </summary>
     public bool DealWis(string rtId, string wiIds, string datas, string rcIds)
     {
-        ada();
-        adb();
+        ResetCaseState();
+        ClearRuleCaches();
         EnsureRuleAgent();
         ClearErr();
         bool inTrans = false;
@@ -120,7 +120,7 @@ public partial class cESM : BaseDBOperator
             cSaveResult result = new cSaveResult();
             for (int i = 0; i < arrId.Length; i++)
             {
-                aeh(arrId[i], rtId, arrRcId[i], arrId[i], uId, datas, flds, false);
+                LoadCaseAndPreset(arrId[i], rtId, arrRcId[i], arrId[i], uId, datas, flds, false);
                 RunQryRule(rules, rtId, arrRcId[i], oWi.TName, uId, arrId[i], sharedRuleAgent);
                 if (!SaveCase(arrId[i], rtId, arrRcId[i], ref result, false, arrId[i], oWi.TId, oWi.TName, false, uId))
                 {

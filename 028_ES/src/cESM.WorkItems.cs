@@ -398,8 +398,8 @@ using CLDBCommon;
             bool inTrans = false;
             bool bSendPic = false;
             ClearErr();
-            ada();
-            adb();
+            ResetCaseState();
+            ClearRuleCaches();
             try
             {
                 cWorkItem oWi = procInstRepo.GetWorkItem(wiId);
@@ -410,7 +410,7 @@ using CLDBCommon;
                 }
                 // Read before the transaction starts; the pictures themselves are handled only
                 // after commit.
-                bSendPic = acz();
+                bSendPic = BeginPicBatch();
                 BeginTrans(ref inTrans);
                 string newWiId = "";
                 string picsToDel = "";
@@ -475,11 +475,11 @@ using CLDBCommon;
                         casePicRepo.EndBatch();
                     }
                     cIMA.SendMsgNotify(st, CESEnum_IMesop.esopUntreadWi);
-                    // Skipped while dba.inTrans is set; BatchBackWorkItem makes its own aex call
+                    // Skipped while dba.inTrans is set; BatchBackWorkItem makes its own QueueFwNotice call
                     // after its commit. With delIds "" and newWiId "W2" the list passed is ",W2".
                     if (!dba.inTrans)
                     {
-                        aex(newWiId, "", delIds + "," + newWiId);
+                        QueueFwNotice(newWiId, "", delIds + "," + newWiId);
                     }
                     return true;
                 }
@@ -638,8 +638,8 @@ using CLDBCommon;
         /// <returns></returns>
         public bool BatchBackWorkItem(string rtId, string wiIds, string datas, string rcIds, ref string delIds, ref cSaveResult saveResult, int userId = 0)
         {
-            ada();
-            adb();
+            ResetCaseState();
+            ClearRuleCaches();
             EnsureRuleAgent();
             ClearErr();
             // 0 means the current user.
@@ -715,8 +715,8 @@ using CLDBCommon;
                     wiId = arrId[i];
                     rcIdForCall = wiId;
                     rcId = arrrcId[i];
-                    // Every item goes through aeh before any item is sent back.
-                    aeh(rcIdForCall, rtId, rcId, wiId, uId, dictVals, flds, false);
+                    // Every item goes through LoadCaseAndPreset before any item is sent back.
+                    LoadCaseAndPreset(rcIdForCall, rtId, rcId, wiId, uId, dictVals, flds, false);
                 }
                 string newWiId = "";
                 string picsToDel = "";
@@ -739,7 +739,7 @@ using CLDBCommon;
                     InsertSyncQueue(CESEnum_SyncQueueOp.Bak, st.db, rtId, arrrcId[i], arrId[i], datas, "", false, tId, "");
                 }
                 succeeded = CommitTrans(ref inTrans);
-                aex(picsToDel, "", delIds + "," + picsToDel);
+                QueueFwNotice(picsToDel, "", delIds + "," + picsToDel);
                 return succeeded;
             }
             catch (Exception e)

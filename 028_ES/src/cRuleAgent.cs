@@ -857,7 +857,7 @@ public class cRuleAgent:BaseDBOperator
                 esm.Connect(m_oConnState, "", "");
                 using (rsParams)
                 {
-                    esm.acq(rsParams, m_oRuleQry.RuleId, true, m_tCaseInfo.RcId, Enum_DataIn.eDataInLocalDB);
+                    esm.ExecWebApiRule(rsParams, m_oRuleQry.RuleId, true, m_tCaseInfo.RcId, Enum_DataIn.eDataInLocalDB);
                 }
             }
             else if (m_oRuleQry.RuleType == Enum_RuleType.eRuleProcedureQry)
@@ -1133,7 +1133,7 @@ public class cRuleAgent:BaseDBOperator
             esm.Connect(m_oConnState, "", "");
             using (rsParams)
             {
-                esm.acq(rsParams, rule.RuleId, true, m_tCaseInfo.RcId, Enum_DataIn.eDataInLocalDB);
+                esm.ExecWebApiRule(rsParams, rule.RuleId, true, m_tCaseInfo.RcId, Enum_DataIn.eDataInLocalDB);
             }
         }
 
