@@ -13,7 +13,7 @@ public partial class ESCasePic
     /// Moves the files of case rcId's pictures (isPic) or links that stand in the database to the
     /// default attachment folder of the file server, and empties their blobs.
     /// </summary>
-    public bool cbm(string rtId, string rcId, bool isPic)
+    public bool MoveFilesToFileServer(string rtId, string rcId, bool isPic)
     {
         ClearErr();
         try
@@ -71,7 +71,7 @@ public partial class ESCasePic
     /// Takes the files of case rcId's pictures (isPic) or links that stand on the file server back
     /// into the database.
     /// </summary>
-    public bool cbn(string rtId, string rcId, bool isPic)
+    public bool TakeFilesFromFileServer(string rtId, string rcId, bool isPic)
     {
         ClearErr();
         try

@@ -12,7 +12,7 @@ public partial class ESCasePic
     /// Copies the picture or link numbered srcNo into field rtfId of case rcId of template rtId,
     /// at sheet sh, row r, column c, under a new number, which no gets.
     /// </summary>
-    public void cbg(CESEnum_PicOrLink type, ref string no, string srcNo, string rtId, string label, string prefix, bool inTrans,
+    public void CopyToField(CESEnum_PicOrLink type, ref string no, string srcNo, string rtId, string label, string prefix, bool inTrans,
         string rcId, int sh, int rtfId, int r, int c, int count = 1)
     {
         string t = table(type);
@@ -32,7 +32,7 @@ public partial class ESCasePic
     }
 
     /// <summary>Deletes the picture or link numbered no of case rcId (its field was emptied).</summary>
-    public void cap(CESEnum_PicOrLink type, string rcId, string no)
+    public void DeletePicOrLink(CESEnum_PicOrLink type, string rcId, string no)
     {
         cESParams ps = new cESParams();
         string sql = "delete from " + table(type) + " where No in (" + inList(no, ps) + ") and RcId=?";
@@ -44,7 +44,7 @@ public partial class ESCasePic
     /// Writes the picture (or link) numbered no into the folder path names (the work folder of kk
     /// when empty); path gets the file, empty when there is none.
     /// </summary>
-    public void cbr(string kk, string no, ref string path, int fromNo = 0, bool isLink = false)
+    public void WritePicFile(string kk, string no, ref string path, int fromNo = 0, bool isLink = false)
     {
         string dir = string.IsNullOrEmpty(path) ? DBHelper.GetKKWkDir(this.m_oConnState, kk) : path;
         Dictionary<string, string> files = isLink ? GetLinksToLocal(no, dir) : GetPicsToLocal(no, dir);
@@ -77,7 +77,7 @@ public partial class ESCasePic
     /// The system password as the file server's "system" login takes it: the SM3 digest that
     /// ES_SysInfo.SysPwd keeps SM4-encrypted (ESSysSettingRepo.CheckPwd accepts it as the md5 form).
     /// </summary>
-    public string cbl()
+    public string FileServerSysPwd()
     {
         ESSysSettingRepo repo = new ESSysSettingRepo();
         repo.Connect(this.m_oConnState);
@@ -90,7 +90,7 @@ public partial class ESCasePic
     /// Inserts the pictures (arrPl[0, 0..picCount-1]) and links (arrPl[1, 0..linkCount-1]) of
     /// cases with their files (sourcePath).
     /// </summary>
-    public bool cbs(CESType_PicOrLinkInfo[,] arrPl, int picCount, int linkCount)
+    public bool InsertPicsAndLinks(CESType_PicOrLinkInfo[,] arrPl, int picCount, int linkCount)
     {
         ClearErr();
         try

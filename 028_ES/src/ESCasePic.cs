@@ -6,7 +6,7 @@ using CLDBCommon;
 /// <summary>
 /// Pictures (ES_CasePic) and links (ES_CaseLink) of cases, stored in the server database by their
 /// number, and their copies in a case's local tables case_pic / case_link (keyed by kk).
-/// Deletions made while a batch is open (cak) wait for ApplyDelete; EndBatch closes the batch and
+/// Deletions made while a batch is open (BeginBatch) wait for ApplyDelete; EndBatch closes the batch and
 /// ClearBatch drops it.
 /// </summary>
 public partial class ESCasePic : BOSet
@@ -38,7 +38,7 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>Opens a batch; false when one is open already.</summary>
-    public bool cak()
+    public bool BeginBatch()
     {
         if (inBatch) return false;
         inBatch = true;
@@ -188,7 +188,7 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>Copies the pictures or links of case fromRcId to case rcId of template rtId, each under a new number.</summary>
-    public void cbe(string fromRcId, string rcId, string rtId, string sha, CESEnum_PicOrLink kind)
+    public void CopyCasePicsOrLinks(string fromRcId, string rcId, string rtId, string sha, CESEnum_PicOrLink kind)
     {
         string t = table(kind);
         cESParams ps = new cESParams();
@@ -352,7 +352,7 @@ public partial class ESCasePic : BOSet
     public string GetPicFile(string no)
     {
         string path = "";
-        cbj(CESEnum_PicOrLink.ePic, no, ref path);
+        WritePicOrLinkFile(CESEnum_PicOrLink.ePic, no, ref path);
         return path;
     }
 
@@ -425,7 +425,7 @@ public partial class ESCasePic : BOSet
             var arr = new CESType_PicOrLinkInfo[2, Math.Max(1, Math.Max(pics.Count, links.Count))];
             for (int i = 0; i < pics.Count; i++) arr[0, i] = pics[i];
             for (int i = 0; i < links.Count; i++) arr[1, i] = links[i];
-            return cbs(arr, pics.Count, links.Count);
+            return InsertPicsAndLinks(arr, pics.Count, links.Count);
         }
         catch (Exception ex)
         {
@@ -435,7 +435,7 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>The template's cases that have pictures or links, as a comma list.</summary>
-    public string cbh(string rtId)
+    public string CasesWithPicsOrLinks(string rtId)
     {
         cESParams ps = new cESParams();
         ps.SetText(0, "RtId", rtId);
@@ -451,7 +451,7 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>Writes the numbered picture or link file into the work folder; path gets the file (empty when there is none).</summary>
-    public bool cbj(CESEnum_PicOrLink type, string no, ref string path)
+    public bool WritePicOrLinkFile(CESEnum_PicOrLink type, string no, ref string path)
     {
         ClearErr();
         try
@@ -469,7 +469,7 @@ public partial class ESCasePic : BOSet
     }
 
     /// <summary>Writes the file of the link numbered no into the work folder of kk; path gets the file.</summary>
-    public void cbd(string kk, string rcId, string no, ref string path, bool fromNo)
+    public void WriteLinkFile(string kk, string rcId, string no, ref string path, bool fromNo)
     {
         Dictionary<string, string> files = GetLinksToLocal(no, DBHelper.GetKKWkDir(this.m_oConnState, kk));
         path = files.ContainsKey(no) ? files[no] : "";
@@ -490,7 +490,7 @@ public partial class ESCasePic : BOSet
     /// Copies the numbered pictures (isPic) or links of the server database into the case's local
     /// table under kk; a link's file is fetched only with getLinkFile.
     /// </summary>
-    public bool bzx(IDBAccessor localDba, string kk, string nos, bool isPic, bool getLinkFile)
+    public bool CopyToLocal(IDBAccessor localDba, string kk, string nos, bool isPic, bool getLinkFile)
     {
         ClearErr();
         try
@@ -576,7 +576,7 @@ public partial class ESCasePic : BOSet
     /// Writes the stored form file of case rcId into dir under its stored name, which file gets;
     /// false when the case has none.
     /// </summary>
-    public bool caz(string rcId, ref string file, string dir)
+    public bool ReadCaseFile(string rcId, ref string file, string dir)
     {
         cESParams ps = new cESParams();
         ps.SetText(0, "RcId", rcId);

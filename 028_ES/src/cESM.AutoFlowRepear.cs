@@ -79,7 +79,7 @@ public partial class cESM : BaseDBOperator
         {
             if (ifPrepare)
             {
-                casePicRepo.cak();
+                casePicRepo.BeginBatch();
             }
         }
     }

@@ -25,9 +25,9 @@ public partial class cESM : BaseDBOperator
         {
             return false;
         }
-        // The file is passed to casePicRepo.caz only when the template has an ES_TmpProp row with
+        // The file is passed to casePicRepo.ReadCaseFile only when the template has an ES_TmpProp row with
         // SaveFile=1 and IgnoreFile=0. Otherwise the method returns false and does not call it.
-        return casePicRepo.caz(key, ref file, option);
+        return casePicRepo.ReadCaseFile(key, ref file, option);
     }
 
     private void LoadCaseTables(string kk, string rtId, string rcId, string wiId = "", bool isImport = false, bool isDocParaEdit = false)
@@ -625,7 +625,7 @@ public partial class cESM : BaseDBOperator
             bool flag3 = !string.IsNullOrEmpty(wiId);
             ResetCaseState();
             ClearRuleCaches();
-            flag = casePicRepo.cak();
+            flag = casePicRepo.BeginBatch();
             curRtTables = GetRtTables(rtId);
             SetLockAndHiddenInf(rtId, wftId);
             bool isNormalSave = false;
@@ -707,7 +707,7 @@ public partial class cESM : BaseDBOperator
             // caller.
             if (!isCaxForm)
             {
-                // If the commit step fails after casePicRepo.cak began, casePicRepo.ClearBatch is called before returning
+                // If the commit step fails after casePicRepo.BeginBatch began, casePicRepo.ClearBatch is called before returning
                 // false.
                 if (!CommitCaseTrans(ref flag2, kk))
                 {

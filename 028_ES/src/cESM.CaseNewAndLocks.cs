@@ -219,7 +219,7 @@ using ESBasic;
 
                 BeginTrans(ref bTrans);
 
-                casePicRepo.cak();
+                casePicRepo.BeginBatch();
                 foreach (ESRtField f in picFlds)
                 {
                     casePicRepo.AddDelCases(f, true);

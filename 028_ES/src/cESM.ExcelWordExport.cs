@@ -336,7 +336,7 @@ using CLDBCommon;
                                         }
                                         else
                                         {
-                                            casePicRepo.cbg(picOrLink, ref linkVal, fldVal, destRtId, refFile, tmpPath, false, rcId, fld.SheetId, fldId, row, col, 1);
+                                            casePicRepo.CopyToField(picOrLink, ref linkVal, fldVal, destRtId, refFile, tmpPath, false, rcId, fld.SheetId, fldId, row, col, 1);
                                         }
                                         if (fld.BaseType == CESEnum_BaseType.esBaseTypePic)
                                         {

@@ -550,7 +550,7 @@ using Newtonsoft.Json;
 
                 // A failed insert returns before CommitTrans, so nothing is committed. EndTrans in
                 // finally gets the flag as BeginTrans left it.
-                if (!this.casePicRepo.cbs(arrPl, picCount, linkCount))
+                if (!this.casePicRepo.InsertPicsAndLinks(arrPl, picCount, linkCount))
                 {
                     SetErr(this.casePicRepo.ErrInfo);
                     return false;
@@ -576,7 +576,7 @@ using Newtonsoft.Json;
         /// </summary>
          public string GetSysPwd()
          {
-            return this.casePicRepo.cbl();
+            return this.casePicRepo.FileServerSysPwd();
          }
 
         /// <summary>
@@ -594,7 +594,7 @@ using Newtonsoft.Json;
             {
                 ClearErr();
                 // Errors come back as an empty path with the error set.
-                this.casePicRepo.cbr(kk, no, ref dir, isFromNo, false);
+                this.casePicRepo.WritePicFile(kk, no, ref dir, isFromNo, false);
                 return dir;
             }
             catch (Exception e)

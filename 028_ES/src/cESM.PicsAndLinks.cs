@@ -160,7 +160,7 @@ public partial class cESM : BaseDBOperator {
 			string rcIds = oRepCase.GetRcIds(rtId);
 			// The picture/link cleanup is queued inside the transaction, and cbp/cai run only
 			// after a successful commit; caj in finally runs on every path.
-			casePicRepo.cak();
+			casePicRepo.BeginBatch();
 			casePicRepo.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
 
 			bool committrans = CommitTrans(ref result);
@@ -189,7 +189,7 @@ public partial class cESM : BaseDBOperator {
 	public bool GetRcIdsExsitsLinkAndPic(string rtId, ref string rcIds) {
 		try {
 			this.ClearErr();
-			rcIds = this.casePicRepo.cbh(rtId);
+			rcIds = this.casePicRepo.CasesWithPicsOrLinks(rtId);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.GetRcIdsExsitsLinkAndPic: " + e.Message, CESEnum_ErrType.Customed, "");
 			return false;
@@ -207,7 +207,7 @@ public partial class cESM : BaseDBOperator {
 	public bool GetRcIdsExsitsLinkAndPicInNFS(string rtId, ref string rcIds) {
 		try {
 			this.ClearErr();
-			rcIds = this.casePicRepo.cbh(rtId);
+			rcIds = this.casePicRepo.CasesWithPicsOrLinks(rtId);
 		} catch (Exception e) {
 			this.SetErr("Error in cESM.GetRcIdsExsitsLinkAndPicInNFS: " + e.Message, CESEnum_ErrType.Customed, "");
 			return false;
@@ -268,7 +268,7 @@ public partial class cESM : BaseDBOperator {
 	public string picToLocal(string no, int picOrLink = 1) {
 		this.ClearErr();
 		string gs = "";
-		if (!this.casePicRepo.cbj((CESEnum_PicOrLink)picOrLink, no, ref gs)) {
+		if (!this.casePicRepo.WritePicOrLinkFile((CESEnum_PicOrLink)picOrLink, no, ref gs)) {
 			this.SetErr(this.casePicRepo.ErrInfo);
 			return "";
 		}
@@ -280,7 +280,7 @@ public partial class cESM : BaseDBOperator {
 		ClearErr();
 		try {
 			string gs2 = "";
-			casePicRepo.cbd(kk, rcId, no, ref gs2, fromNo);
+			casePicRepo.WriteLinkFile(kk, rcId, no, ref gs2, fromNo);
 
 			return gs2;
 		} catch (Exception e) {
@@ -294,12 +294,12 @@ public partial class cESM : BaseDBOperator {
 	/// </summary>
 	public bool SavePicOrLinkToNFS(string rtId, string rcId) {
 		this.ClearErr();
-		if (!this.casePicRepo.cbm(rtId, rcId, true)) {
+		if (!this.casePicRepo.MoveFilesToFileServer(rtId, rcId, true)) {
 			this.SetErr(this.casePicRepo.ErrInfo);
 			return false;
 		}
 
-		if (!this.casePicRepo.cbm(rtId, rcId, false)) {
+		if (!this.casePicRepo.MoveFilesToFileServer(rtId, rcId, false)) {
 			this.SetErr(this.casePicRepo.ErrInfo);
 			return false;
 		}
@@ -308,18 +308,18 @@ public partial class cESM : BaseDBOperator {
 	}
 
 	/// <summary>
-	/// cak and EndBatch bracket both passes, and EndBatch runs even when a pass fails or throws.
+	/// BeginBatch and EndBatch bracket both passes, and EndBatch runs even when a pass fails or throws.
 	/// </summary>
 	public bool SavePicOrLinkToDB(string rtId, string rcId) {
-		this.casePicRepo.cak();
+		this.casePicRepo.BeginBatch();
 		this.ClearErr();
 		try {
-			if (!this.casePicRepo.cbn(rtId, rcId, true)) {
+			if (!this.casePicRepo.TakeFilesFromFileServer(rtId, rcId, true)) {
 				this.SetErr(this.casePicRepo.ErrInfo);
 				return false;
 			}
 
-			if (!this.casePicRepo.cbn(rtId, rcId, false)) {
+			if (!this.casePicRepo.TakeFilesFromFileServer(rtId, rcId, false)) {
 				this.SetErr(this.casePicRepo.ErrInfo);
 				return false;
 			}

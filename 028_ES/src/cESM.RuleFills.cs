@@ -156,13 +156,13 @@ public partial class cESM : BaseDBOperator
                     field = destTable.Fields.ItemById(destFldId);
                     picOrLink = (field.BaseType == CESEnum_BaseType.esBaseTypePic) ? CESEnum_PicOrLink.ePic : CESEnum_PicOrLink.eLink;
                     // Without a cell reference the stored value becomes empty, and any source
-                    // value goes to casePicRepo.cap instead.
+                    // value goes to casePicRepo.DeletePicOrLink instead.
                     if (string.IsNullOrEmpty(cellRef))
                     {
                         fillValue = "";
                         if (!string.IsNullOrEmpty(srcValue))
                         {
-                            casePicRepo.cap(picOrLink, rcId, srcValue);
+                            casePicRepo.DeletePicOrLink(picOrLink, rcId, srcValue);
                         }
                     }
                     else
@@ -179,7 +179,7 @@ public partial class cESM : BaseDBOperator
                             continue;
                         }
                         // found is true when the fill expression names a field of a created table
-                        // as "Table.Field". Such fields are filled through casePicRepo.cbg; all others, or
+                        // as "Table.Field". Such fields are filled through casePicRepo.CopyToField; all others, or
                         // every field when forceCopy is set, go through CopyPicOrLink.
                         found = false;
                         foreach (ESRtTable current in this.curRtTables)
@@ -219,7 +219,7 @@ public partial class cESM : BaseDBOperator
                             }
                             else
                             {
-                                this.casePicRepo.cbg(picOrLink, ref fillValue, cellRef, rtId, destColLabel, prefix, hasTrans, rcId, sheetId, rtfId, rf, cf, 1);
+                                this.casePicRepo.CopyToField(picOrLink, ref fillValue, cellRef, rtId, destColLabel, prefix, hasTrans, rcId, sheetId, rtfId, rf, cf, 1);
                             }
                             if (field.BaseType == CESEnum_BaseType.esBaseTypePic)
                             {

@@ -454,7 +454,7 @@ public partial class cESM : BaseDBOperator
             // A zero count means no source row with a non-null path existed under rcId.
             if (rs.get_fieldsInt(0) == 0)
             {//没有复制到，则追加
-                casePicRepo.cbg(eType, ref no, name, display, author, rcId, false, fileName, r, c, h, w);
+                casePicRepo.CopyToField(eType, ref no, name, display, author, rcId, false, fileName, r, c, h, w);
             }
             else
             {
@@ -927,7 +927,7 @@ public partial class cESM : BaseDBOperator
     }
     private Boolean BeginPicBatch()
     {
-        Boolean result = casePicRepo.cak();
+        Boolean result = casePicRepo.BeginBatch();
         if (result)
         {
             rulesCache.Clear();

@@ -101,7 +101,7 @@ public partial class cESM : BaseDBOperator
             {
                 // chartPath is passed by ref, so each call can change the path that the next
                 // number receives.
-                casePicRepo.cbr("", eachNo, ref chartPath);
+                casePicRepo.WritePicFile("", eachNo, ref chartPath);
             }
             return true;
         }

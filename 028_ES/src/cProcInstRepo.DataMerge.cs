@@ -911,7 +911,7 @@ using System.Web;
 			{
 				this.gxi = new ESCasePic();
 				this.gxi.JoinTrans(this);
-				this.gxi.cak();
+				this.gxi.BeginBatch();
 			}
 		}
 		

@@ -710,11 +710,11 @@ public partial class cProcInstRepo : BOSet1
         ts.HasSpecialFld(ref hasPic, ref hasLink, ref hasAtt, ref atts, ref hasFmt, ref atts, ref hasAtt);
         if (hasPic)
         {
-            gxi.cbe(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.ePic);
+            gxi.CopyCasePicsOrLinks(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.ePic);
         }
         if (hasLink)
         {
-            gxi.cbe(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.eLink);
+            gxi.CopyCasePicsOrLinks(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.eLink);
         }
         if(hasFmt)
         {

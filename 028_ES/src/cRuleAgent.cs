@@ -1024,7 +1024,7 @@ public class cRuleAgent:BaseDBOperator
                         }
                     }
 
-                    if (!casePic.bzx(m_oLocalDba, m_tCaseInfo.KK, picsByDb[key], true, false))
+                    if (!casePic.CopyToLocal(m_oLocalDba, m_tCaseInfo.KK, picsByDb[key], true, false))
                     {
                         SetErr(casePic.ErrInfo);
                         if (!inTrans && m_oLocalDba.inTrans)
@@ -1073,7 +1073,7 @@ public class cRuleAgent:BaseDBOperator
                         }
                     }
 
-                    if (!casePic.bzx(m_oLocalDba, m_tCaseInfo.KK, linksByDb[key], false, getLinkFile))
+                    if (!casePic.CopyToLocal(m_oLocalDba, m_tCaseInfo.KK, linksByDb[key], false, getLinkFile))
                     {
                         SetErr(casePic.ErrInfo);
                         if (!inTrans && m_oLocalDba.inTrans)
