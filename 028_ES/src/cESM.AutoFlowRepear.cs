@@ -136,7 +136,7 @@ public partial class cESM : BaseDBOperator
         {
             cRepCaseRepo repCaseRepo = new cRepCaseRepo();
             repCaseRepo.JoinTrans(this);
-            repCaseRepo.si(dataKey, rcId, ifAdd);
+            repCaseRepo.SaveCaseFormats(dataKey, rcId, ifAdd);
         }
 
         foreach (ESRtTable tab in curRtTables)
@@ -815,7 +815,7 @@ public partial class cESM : BaseDBOperator
         //重复提交前清空子表中案件关联的子表数据YQC-1884
         cRepCaseRepo ferepo = new cRepCaseRepo();
         ferepo.JoinTrans(this);
-        ferepo.sd(wi.RcId);
+        ferepo.ResetState(wi.RcId);
 
         //清空自增序列YQC-2197yqc-2385
         ESStdAutoIdRepo esaidrepo = new ESStdAutoIdRepo();

@@ -627,7 +627,7 @@ public partial class cESM : BaseDBOperator {
                 {
                     cRepCaseRepo caseRepo = new cRepCaseRepo();
                     caseRepo.Connect(m_oDba);
-                    caseRepo.sc(rcId, sesId, ref checkBycurrentUser);
+                    caseRepo.IsCheckedOutBy(rcId, sesId, ref checkBycurrentUser);
                 }
                 else
                 {

@@ -734,7 +734,7 @@ using ESBasic;
                 }
                 else
                 {
-                    b = oRepo.sb(oRc, !string.IsNullOrEmpty(wiId));
+                    b = oRepo.UpdateDescAndState(oRc, !string.IsNullOrEmpty(wiId));
                 }
             }
 

@@ -148,7 +148,7 @@ public partial class cESM : BaseDBOperator {
 			//更新状态
 			cRepCaseRepo oRepCase = new cRepCaseRepo();
 			oRepCase.JoinTrans(this);
-			oRepCase.se(rtId);
+			oRepCase.CloseTmpCases(rtId);
 
 			//日志
 			if (writeLog) {
@@ -639,7 +639,7 @@ public partial class cESM : BaseDBOperator {
 				rcs.Add(rc);
 			}
 
-			if (!rcr.sa(rcs, false, 0, "")) {
+			if (!rcr.AddCases(rcs, false, 0, "")) {
 				ThrowError(rcr.ErrInfo);
 			}
 

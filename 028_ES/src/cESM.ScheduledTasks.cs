@@ -1069,7 +1069,7 @@ public partial class cESM : BaseDBOperator
             {
                 cRepCaseRepo objCRR = new cRepCaseRepo();
                 objCRR.JoinTrans(this);
-                objCRR.sj(rcIds, ignoreSesId);
+                objCRR.CheckIn(rcIds, ignoreSesId);
             }
             if (!string.IsNullOrEmpty(wiIds))
             {

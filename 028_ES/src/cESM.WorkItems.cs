@@ -821,7 +821,7 @@ using CLDBCommon;
                     repoTmp.IncrementVer(rtId);
                     cRepCaseRepo repoRep = new cRepCaseRepo();
                     repoRep.JoinTrans(this);
-                    repoRep.sk(rtId);
+                    repoRep.UnbindWorkItems(rtId);
                 }
                 return CommitTrans(ref inTrans);
             }

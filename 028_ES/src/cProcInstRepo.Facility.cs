@@ -55,7 +55,7 @@ public partial class cProcInstRepo : BOSet1
                 gyq(rtTable, workItem.RcId, dataWiId, clearFieldIds);
             rcRepo = new cRepCaseRepo();
             rcRepo.JoinTrans(m_oDba);
-            rcRepo.sf(workItem.RcId, clearFieldIds);
+            rcRepo.TouchLstFillDate(workItem.RcId, clearFieldIds);
         }
     }
     private void gyj(cWorkItem workItem)

@@ -759,7 +759,7 @@ public partial class cProcInstRepo : BOSet1
                 if (bo1.WiType == CESEnum_wiType.ParallelWi && bo1.RcId != bo.RcId)
                 {
                     DeleteCaseData(bo1.RtId, bo1.RcId, "");
-                    gxe.sd(bo1.RcId);
+                    gxe.ResetState(bo1.RcId);
                     Pubfunc.f_appItemToList(bo1.RcId, ref pFinExecRcs, ",");
                 }
             }
@@ -827,7 +827,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 DeleteWiData(bo.RtId, bo.WiId);
                 DeleteCaseData(bo.RtId, bo.RcId, "");
-                gxe.sd(bo.RcId);
+                gxe.ResetState(bo.RcId);
                 Pubfunc.f_appItemToList(bo.RcId, ref pFinExecRcs, ",");
             }
             // The item leaves pBOs only after all its references have been processed. Its id is
@@ -941,7 +941,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     DeleteCaseData(backWi.RtId, backWi.RcId, "");
                     // 并行流的矩阵节点需要重新计算状态
-                    gxe.sd(backWi.RcId);
+                    gxe.ResetState(backWi.RcId);
                     Pubfunc.f_appItemToList(backWi.RcId, ref pFinExecRcs, ",");
                 }
             }

@@ -274,11 +274,11 @@ public class cRepCaseRepo : BOSet
         rc.FillDate = DateTime.Now;
         List<cRepCase> rcs = new List<cRepCase>();
         rcs.Add(rc);
-        return sa(rcs, immediate, rc.Filler.UserId, rc.Filler.UserName);
+        return AddCases(rcs, immediate, rc.Filler.UserId, rc.Filler.UserName);
     }
 
     /// <summary>Adds the cases in one transaction.</summary>
-    public bool sa(List<cRepCase> rcs, bool immediate, int userId, string userName)
+    public bool AddCases(List<cRepCase> rcs, bool immediate, int userId, string userName)
     {
         bool bTrans = false;
         ClearErr();
@@ -308,7 +308,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>Writes the case's description, state, work item and last filler.</summary>
-    public bool sb(cRepCase rc, bool withWi)
+    public bool UpdateDescAndState(cRepCase rc, bool withWi)
     {
         ClearErr();
         ClearValuesAndFilter();
@@ -340,7 +340,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>Checks the cases in: clears their open mark (only this session's unless ignoreSesId).</summary>
-    public void sj(string rcIds, bool ignoreSesId)
+    public void CheckIn(string rcIds, bool ignoreSesId)
     {
         ClearValuesAndFilter();
         MainTable.SetFilterIn("RcId", rcIds);
@@ -353,7 +353,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>The task's cleared fields leave the case unfilled again: its last filler is cleared.</summary>
-    public void sf(string rcId, string clearFieldIds)
+    public void TouchLstFillDate(string rcId, string clearFieldIds)
     {
         if (string.IsNullOrEmpty(clearFieldIds)) return;
         ClearValuesAndFilter();
@@ -363,7 +363,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>Before a case is submitted again (its work item undone) it is set back to state 0.</summary>
-    public void sd(string rcId)
+    public void ResetState(string rcId)
     {
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
@@ -372,7 +372,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>After a template's data is deleted its cases are no longer open.</summary>
-    public void se(string rtId)
+    public void CloseTmpCases(string rtId)
     {
         ClearValuesAndFilter();
         MainTable.SetFilter("RtId", rtId);
@@ -387,7 +387,7 @@ public class cRepCaseRepo : BOSet
     /// Saves the cell formats of the case's special fields (local case_format under kk) as those
     /// of case rcId (ES_CaseFormat); an existing case's are replaced unless ifAdd.
     /// </summary>
-    public void si(string kk, string rcId, bool ifAdd)
+    public void SaveCaseFormats(string kk, string rcId, bool ifAdd)
     {
         cESParams ps = new cESParams();
         ps.SetText(0, "rcId", rcId);
@@ -417,7 +417,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>Whether case rcId is checked out (open) by the session sesId.</summary>
-    public void sc(string rcId, string sesId, ref bool checkedBySession)
+    public void IsCheckedOutBy(string rcId, string sesId, ref bool checkedBySession)
     {
         ClearValuesAndFilter();
         MainTable.SetFilter("RcId", rcId);
@@ -428,7 +428,7 @@ public class cRepCaseRepo : BOSet
     }
 
     /// <summary>After a template's workflow is removed its cases are bound to no work item.</summary>
-    public void sk(string rtId)
+    public void UnbindWorkItems(string rtId)
     {
         ClearValuesAndFilter();
         MainTable.SetFilter("RtId", rtId);
