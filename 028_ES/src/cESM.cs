@@ -520,7 +520,7 @@ public partial class cESM : BaseDBOperator
 
         cRuleInsDTRepo ndd = new cRuleInsDTRepo();
         ndd.JoinTrans(this);
-        if (!ndd.atj(refIds, refDBTableIds, tables))
+        if (!ndd.RefreshSpec_(refIds, refDBTableIds, tables))
             ThrowError(ndd.ErrInfo);
 
         cRuleWebApiReaderRepo wr = new cRuleWebApiReaderRepo();

@@ -1387,7 +1387,7 @@ public class cRuleBaseRepo : BOSet
                 case Enum_RuleType.eRuleUser:
                     insDTRepo = new cRuleInsDTRepo();
                     insDTRepo.Connect(m_oConnState);
-                    dt = insDTRepo.atk(each, rtId, ruleId);
+                    dt = insDTRepo.ImportFromXml_(each, rtId, ruleId);
                     if (dt == null)
                     {
                         PushErr(insDTRepo.ErrInfo);

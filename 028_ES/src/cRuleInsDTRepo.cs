@@ -45,7 +45,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         AddFldInSub("ES_RuleInsDT", "DistinctFromSelf", ESDataTypes.esNumber, "", "", 0);
         AddFldInSub("ES_RuleInsDT", "UpdTime", ESDataTypes.esTime, "", "", 0);
 
-        // DtName is registered with extra flags and ath never writes it; it is read back from
+        // DtName is registered with extra flags and SetBO never writes it; it is read back from
         // ES_v_RuleInsDt.
         AddFldInSub("ES_RuleInsDT", "DtName", ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true, "", true, "", false, false, false, false);
 
@@ -64,7 +64,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         AddFldInSub("ES_URuleFill", "IsUnique", ESDataTypes.esNumber, "", "", 0);
         AddFldInSub("ES_URuleFill", "Ord", ESDataTypes.esNumber, "", "", 0);
 
-        // FldName and BaseType are read from ES_v_URuleFill only; ath never writes them.
+        // FldName and BaseType are read from ES_v_URuleFill only; SetBO never writes them.
         AddFldInSub("ES_URuleFill", "FldName", ESDataTypes.esString, "", "", 0, false, CESEnum_SysId.none, true);
         AddFldInSub("ES_URuleFill", "BaseType", ESDataTypes.esNumber, "", "", 0, false, CESEnum_SysId.none, true);
 
@@ -83,7 +83,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
     /// Builds the rule at main-table row i, then its detail row and fill rows matched by RuleId. If
     /// no detail row matches, the detail fields keep the defaults of a new cRuleInsDT.
     /// </summary>
-    private cRuleInsDT atf(int i = 0)
+    private cRuleInsDT _GetBO(int i = 0)
     {
         cRuleInsDT o = new cRuleInsDT();
         // Marks the object as loaded, which sends a later import of it through Update rather than
@@ -132,7 +132,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             break;
         }
 
-        atg(ref o);
+        GetSetManner_(ref o);
 
         return o;
     }
@@ -140,7 +140,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
     /// <summary>
     /// Loads the fill rows of one rule into SetManner, keyed by field name.
     /// </summary>
-    private void atg(ref cRuleInsDT u)
+    private void GetSetManner_(ref cRuleInsDT u)
     {
         ESDBTable t = null;
         if (u.RuleType == Enum_RuleType.eRuleUser)
@@ -193,7 +193,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
     /// <summary>
     /// Copies a rule into the subtables before a save.
     /// </summary>
-    private void ath(cRuleInsDT u)
+    private void SetBO(cRuleInsDT u)
     {
         // Clears values left from an earlier load, so rows of other rules are not saved with this
         // one.
@@ -259,7 +259,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             PrepareSave_(ref TempVar_0);
             // The user field name and the compiled RuleSpec are set before any write; a compile
             // error returns false before the transaction begins.
-            x.SysUserFld = ati();
+            x.SysUserFld = GetSysUserFld();
 
             x.RuleSpec = x.GetSpec_(m_oConnState);
 
@@ -269,9 +269,9 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 return false;
             }
 
-            ath(x);
+            SetBO(x);
 
-            // ath runs before BeginTrans, so the row values are ready before the transaction
+            // SetBO runs before BeginTrans, so the row values are ready before the transaction
             // opens.
             BeginTrans(ref IfFromOut);
 
@@ -310,7 +310,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
     /// bracket characters depend on the DBMS type, so the name is quoted correctly on each
     /// database.
     /// </summary>
-    private string ati()
+    private string GetSysUserFld()
     {
         string sql = "select FldFullName from ES_v_DataField where TabRealName='ES_v_User1' and FldRealName='{0}userName{1}'";
         sql = string.Format(sql, SqlHelper.LeftSquareBrackets(m_oDba.DBMSType), SqlHelper.RightSquareBrackets(m_oDba.DBMSType));
@@ -340,7 +340,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         }
 
         // The filter is on the key, so only row 0 is read.
-        cRuleInsDT u = atf(0);
+        cRuleInsDT u = _GetBO(0);
 
         if (getMoreInfo2Export)
         {
@@ -396,7 +396,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             return null;
         }
 
-        return atf(0);
+        return _GetBO(0);
     }
 
     public cRuleInsDTs GetList(string ids, bool containDisabled = false)
@@ -423,7 +423,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             cRuleInsDTs rules = new cRuleInsDTs();
             for (int i0 = 0; i0 < MainTable.RecordNum; i0++)
             {
-                rules.Add(atf(i0));
+                rules.Add(_GetBO(i0));
             }
 
             return rules;
@@ -452,7 +452,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
         cRuleInsDT rl = null;
         for (int i0 = 0; i0 < MainTable.RecordNum; i0++)
         {
-            rl = atf(i0);
+            rl = _GetBO(i0);
             //filter out rules with false status
             if (!filter.ContainDisabled)
             {
@@ -518,7 +518,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             x.ErrInfo.Reset();
             cRuleBase TempVar_0 = x;
             PrepareSave_(ref TempVar_0);
-            x.SysUserFld = ati();
+            x.SysUserFld = GetSysUserFld();
 
             x.RuleSpec = x.GetSpec_(m_oConnState, replaceDtName, replaceFldNames);
 
@@ -528,7 +528,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
                 return false;
             }
 
-            ath(x);
+            SetBO(x);
 
             BeginTrans(ref IfFromOut);
 
@@ -565,7 +565,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
     /// <param name="replaceDtName"></param>
     /// <param name="replaceFldNames"></param>
     /// <returns></returns>
-    internal bool atj(string ruleIds, string replaceDtName = "",
+    internal bool RefreshSpec_(string ruleIds, string replaceDtName = "",
         string replaceFldNames = "")
     {
         // An empty list means nothing to recompile, which counts as success.
@@ -601,10 +601,10 @@ public class cRuleInsDTRepo : cRuleBaseRepo
             cRuleInsDT x = null;
             List<cRuleInsDT> TempVar_0 = new List<cRuleInsDT>();
             // All rules are read before any update, because Update reloads the subtables through
-            // ath and would overwrite MainTable.
+            // SetBO and would overwrite MainTable.
             for (int i = 0; i < MainTable.RecordNum; i++)
             {
-                x = atf(i);
+                x = _GetBO(i);
                 TempVar_0.Add(x);
             }
 
@@ -635,7 +635,7 @@ public class cRuleInsDTRepo : cRuleBaseRepo
     /// Creates or updates a rule from an XML node. With ruleId the stored rule is loaded and its
     /// fields are overwritten, so it is saved through Update.
     /// </summary>
-    internal cRuleBase atk(XmlElement ruleNode, string rtId, string ruleId = "")
+    internal cRuleBase ImportFromXml_(XmlElement ruleNode, string rtId, string ruleId = "")
     {
         cRuleInsDT x = new cRuleInsDT();
 
