@@ -308,13 +308,13 @@ public class cWorkflow : BOItem
 
                 // A task flagged parallel must not reach a joint task when its successors are
                 // searched forward.
-                if (fromT.Flag == CESEnum_wftaskCoManner.parallel && hen(fromT.ShapeName, false, ref s, CESEnum_wfTaskType.JointTask)) { ThrowError(33704, fromT.TName); }
+                if (fromT.Flag == CESEnum_wftaskCoManner.parallel && HasPrevTaskOfType(fromT.ShapeName, false, ref s, CESEnum_wfTaskType.JointTask)) { ThrowError(33704, fromT.TName); }
 
                 if (toT.TType == CESEnum_wfTaskType.JointTask)
                 {
                     // Searching backwards from a joint task, no predecessor may carry the parallel
                     // flag.
-                    if (hen(toT.ShapeName, true, ref s, CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner.parallel)) { ThrowError(33712, toT.TName); }
+                    if (HasPrevTaskOfType(toT.ShapeName, true, ref s, CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner.parallel)) { ThrowError(33712, toT.TName); }
                     // Counts the incoming routes per joint task. A joint fed by exactly one route
                     // is rejected after the loop.
                     if (!joinTask.ContainsKey(toT.TName)) { joinTask.Add(toT.TName, 0); }
@@ -547,7 +547,7 @@ public class cWorkflow : BOItem
     /// visited name and doubles as the visited set. jTsNames collects the joint tasks that were
     /// pushed. The search returns false when both names are equal.
     /// </summary>
-    internal bool hef(string frShape, string toShape, ref string allTsNames, ref string jTsNames)
+    internal bool FindPath(string frShape, string toShape, ref string allTsNames, ref string jTsNames)
     {
         allTsNames = "";
         jTsNames = "";
@@ -587,10 +587,10 @@ public class cWorkflow : BOItem
         return isFound;
     }
 
-    internal bool heg(string taskName, string toTaskName)
+    internal bool HasPath(string taskName, string toTaskName)
     {
         string allTs = "", jTs = "";
-        return hef(taskName, toTaskName, ref allTs, ref jTs);
+        return FindPath(taskName, toTaskName, ref allTs, ref jTs);
     }
 
     /// <summary>
@@ -625,19 +625,19 @@ public class cWorkflow : BOItem
     /// <param name="allJP"></param>
     /// <param name="onlyTypeP"></param>
     /// <returns></returns>
-    internal bool hei(string shapeName, ref string allJP, ref CESEnum_wfTaskType onlyTypeP)
+    internal bool GetBranchStart(string shapeName, ref string allJP, ref CESEnum_wfTaskType onlyTypeP)
     {
         // Finds the branch start that matches a joint. First it walks back while there is exactly
         // one predecessor. If the chain runs out, it returns false and gives the last name
         // reached.
         string shape = shapeName;
-        List<cWfTask> ls = hel(shape);
+        List<cWfTask> ls = GetPrevTasks(shape);
         if (ls.Count == 0) { return false; }
 
         string taskName = "";
         CESEnum_wfTaskType tType = CESEnum_wfTaskType.unknown;
 
-        while (ls.Count == 1) { taskName = ls[0].TName; tType = ls[0].TType; ls = hel(taskName); }
+        while (ls.Count == 1) { taskName = ls[0].TName; tType = ls[0].TType; ls = GetPrevTasks(taskName); }
         if (ls.Count == 0)
         {
             allJP = taskName;
@@ -655,7 +655,7 @@ public class cWorkflow : BOItem
             s = alls.Pop();
             res = false;
             // A branch start is a task with more than one outgoing route that reaches every other
-            // predecessor of the joint. The first predecessor is tested through heg and is taken
+            // predecessor of the joint. The first predecessor is tested through HasPath and is taken
             // as the reference.
             if (!isJoinTask(s))
             {
@@ -666,7 +666,7 @@ public class cWorkflow : BOItem
             res = true;
             for (int i = 1; i < ls.Count; i++)
             {
-                if (!heg(s.TName, ls[i].TName)) { res = false; break; }
+                if (!HasPath(s.TName, ls[i].TName)) { res = false; break; }
             }
             if (res) { break; }
         }
@@ -684,17 +684,17 @@ public class cWorkflow : BOItem
     /// <param name="task"></param>
     /// <param name="allTasks"></param>
     /// <param name="bpNum"></param>
-    internal void hej(cWfTask task, ref cWfTasks allTasks, ref int bpNum)
+    internal void GetPrevJointTasks(cWfTask task, ref cWfTasks allTasks, ref int bpNum)
     {
-        // Like hei, but InTask predecessors are collected along the way. bpNum is set to the
+        // Like GetBranchStart, but InTask predecessors are collected along the way. bpNum is set to the
         // number of direct predecessors of the task.
         allTasks.Clear();
         string shape = task.TName;
-        List<cWfTask> ls = hel(shape);
+        List<cWfTask> ls = GetPrevTasks(shape);
         if (ls.Count == 0) { return; }
         bpNum = ls.Count;
         string taskName = "";
-        while (ls.Count == 1) { taskName = ls[0].TName; ls = hel(taskName); }
+        while (ls.Count == 1) { taskName = ls[0].TName; ls = GetPrevTasks(taskName); }
         if (ls.Count == 0)
         {
             allTasks.Add(Tasks.Item(taskName));
@@ -725,7 +725,7 @@ public class cWorkflow : BOItem
             res = true;
             for (int i = 1; i < ls.Count; i++)
             {
-                if (!heg(s1.TName, ls[i].TName)) { res = false; break; }
+                if (!HasPath(s1.TName, ls[i].TName)) { res = false; break; }
             }
             if (res)
             {
@@ -754,7 +754,7 @@ public class cWorkflow : BOItem
     /// Returns the live direct predecessors of a task name. A task appears once for each route it
     /// has into the target.
     /// </summary>
-    internal List<cWfTask> hel(string shapeOfTask)
+    internal List<cWfTask> GetPrevTasks(string shapeOfTask)
     {
         List<cWfTask> ls = new List<cWfTask>();
         string frShape = "";
@@ -807,7 +807,7 @@ public class cWorkflow : BOItem
             if (startTask == null || endTask == null) { return true; }
 
             string allTs = "", jTs = "";
-            bool res = hef(endTask.TName, startTask.TName, ref allTs, ref jTs);
+            bool res = FindPath(endTask.TName, startTask.TName, ref allTs, ref jTs);
             if (!res) { return true; }
             if (string.IsNullOrEmpty(jTs)) { return true; }
 
@@ -820,7 +820,7 @@ public class cWorkflow : BOItem
                 jt = sts[i];
                 if (GetTaskJoinInfo(jt, ref isJ) && OnCycle(jt, endTask.TName, startTask.TName))
                 {
-                    hasJP = hei(jt, ref wjt, ref tp);
+                    hasJP = GetBranchStart(jt, ref wjt, ref tp);
                     if (!hasJP) { throw new ESUserInputException(string.Format("循环中的 {0} 是汇合点，未找到其分支起始点，循环非法", jt)); }
                     if (!OnCycle(wjt, endTask.TName, startTask.TName)) { throw new ESUserInputException(string.Format("循环中的 {0} 是汇合点，其分支起始点 {1} 不在循环中，循环非法", jt, wjt)); }
                 }
@@ -837,7 +837,7 @@ public class cWorkflow : BOItem
 
     private bool OnCycle(string name, string fromName, string toName)
     {
-        return (name == fromName || heg(fromName, name)) && (name == toName || heg(name, toName));
+        return (name == fromName || HasPath(fromName, name)) && (name == toName || HasPath(name, toName));
     }
 
     /// <summary>
@@ -848,7 +848,7 @@ public class cWorkflow : BOItem
     /// <param name="prevTaskNames"></param>
     /// <param name="taskType">指定类型的前一任务类型</param>
     /// <returns></returns>
-    internal bool hen(string shapeName, bool fromLastTask, ref string prevTaskNames, CESEnum_wfTaskType taskType = CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner flag = CESEnum_wftaskCoManner.unknown)
+    internal bool HasPrevTaskOfType(string shapeName, bool fromLastTask, ref string prevTaskNames, CESEnum_wfTaskType taskType = CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner flag = CESEnum_wftaskCoManner.unknown)
     {
         // Depth-first search that stops at the first task matching taskType or flag. The starting
         // task itself is also tested. prevTaskNames collects the boundary points recorded by
@@ -870,10 +870,10 @@ public class cWorkflow : BOItem
         return foundSpecTs;
     }
 
-    internal bool hen(int tid, bool fromLastTask, ref string prevTaskNames, CESEnum_wfTaskType taskType = CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner flag = CESEnum_wftaskCoManner.unknown)
+    internal bool HasPrevTaskOfType(int tid, bool fromLastTask, ref string prevTaskNames, CESEnum_wfTaskType taskType = CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner flag = CESEnum_wftaskCoManner.unknown)
     {
         cWfTask tk = FindTask(tid); if (tk == null) { return false; }
-        return hen(tk.ShapeName, fromLastTask, ref prevTaskNames, taskType, flag);
+        return HasPrevTaskOfType(tk.ShapeName, fromLastTask, ref prevTaskNames, taskType, flag);
     }
 
     bool VisitNextTask(ref Stack<cWfTask> ss, ref string prevTNames, bool fromLastTask, ref string allftasks, CESEnum_wfTaskType taskType = CESEnum_wfTaskType.unknown, CESEnum_wftaskCoManner flag = CESEnum_wftaskCoManner.unknown)
