@@ -431,7 +431,7 @@ using CLDBCommon;
             ClearErr();
             try
             {
-                procInstRepo.gyl();
+                procInstRepo.ClearRtTablesCache();
                 // rulesCache is packed once after the reversal, so it is cleared first to avoid packing
                 // rules left from an earlier call.
                 rulesCache.Clear();

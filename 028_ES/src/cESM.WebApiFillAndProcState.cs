@@ -941,7 +941,7 @@ public partial class cESM : BaseDBOperator
         rtTablesCache.Clear();
         userCache.Clear();
         rtfInfoCache.Clear();
-        procInstRepo.gyl();
+        procInstRepo.ClearRtTablesCache();
         ResetMsgOp();
         delState.Clear();
         procInstRepo.gxp.Clear();

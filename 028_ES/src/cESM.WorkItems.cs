@@ -227,7 +227,7 @@ using CLDBCommon;
                 ClearErr();
                 cWorkflow oWf = new cWorkflow();
                 string wftIds = "";
-                procInstRepo.gyz(kk, rtId, rcId, wftId, ref wftIds, ref oWf, true);
+                procInstRepo.GetNextTasks(kk, rtId, rcId, wftId, ref wftIds, ref oWf, true);
                 // With no following steps, nextWfts is returned untouched, not cleared.
                 if (string.IsNullOrEmpty(wftIds))//如果没有子环节 直接退出
                 {

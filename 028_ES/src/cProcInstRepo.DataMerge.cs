@@ -694,7 +694,7 @@ using System.Web;
                 cWfTask SubTask = null;
                 foreach (fqwdHelper fqwh in FQWDHelper.Values)
                 {
-                    sSubTIds = this.gyz(fqwh.TableName, WtBefTask.RtIdNew, fqwh.RcId, fqwh.TId, Wf, false);
+                    sSubTIds = this.GetNextTasks(fqwh.TableName, WtBefTask.RtIdNew, fqwh.RcId, fqwh.TId, Wf, false);
                     if (string.IsNullOrEmpty(sSubTIds) == false)
                     {
                         aSubTIds = sSubTIds.Split(',');

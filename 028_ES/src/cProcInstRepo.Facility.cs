@@ -13,7 +13,7 @@ public partial class cProcInstRepo : BOSet1
 {
     #region facility
 
-    private void gyi(cWorkItem workItem)
+    private void FillDataTablesFromWi(cWorkItem workItem)
     {
         ESRtTables rtTables = GetTaskRtTables(workItem.RtId);
         cWorkflowRepo wfRepo = new cWorkflowRepo();
@@ -52,13 +52,13 @@ public partial class cProcInstRepo : BOSet1
             }
             //	填报数据库
             foreach (ESRtTable rtTable in rtTables)
-                gyq(rtTable, workItem.RcId, dataWiId, clearFieldIds);
+                FillTableFromWi(rtTable, workItem.RcId, dataWiId, clearFieldIds);
             rcRepo = new cRepCaseRepo();
             rcRepo.JoinTrans(m_oDba);
             rcRepo.TouchLstFillDate(workItem.RcId, clearFieldIds);
         }
     }
-    private void gyj(cWorkItem workItem)
+    private void SetLastDoneWiIds(cWorkItem workItem)
     {
         ESRtTables rtTables = GetTaskRtTables(workItem.RtId);
         string costr = "";
@@ -106,7 +106,7 @@ public partial class cProcInstRepo : BOSet1
         return result;
     }
 
-    internal void gyl()
+    internal void ClearRtTablesCache()
     {
         gxf.Clear();
     }
@@ -279,7 +279,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// <param name="rcId"></param>
     /// <param name="wiId"></param>
     /// <param name="clearFieldIds"></param>
-    private void gyq(ESRtTable table, string rcId, string wiId, string clearFieldIds)
+    private void FillTableFromWi(ESRtTable table, string rcId, string wiId, string clearFieldIds)
     {
         //t的字段列表
         string Copy2colList = "";
@@ -457,7 +457,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
 
 
-    internal void gys(string wiIds, ref Dictionary<string, string> rcWiIds)
+    internal void GroupDoneWiIdsByRc(string wiIds, ref Dictionary<string, string> rcWiIds)
     {
         ClearValuesAndFilter();
         BOTable s11bo = SubTable("ES_WorkItem");
@@ -493,11 +493,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     {
         bool passedTrans = false;
         List<string> inWiIds = new List<string>();
-        string prevWiId = gyv(curWiId, ref passedTrans, inWiIds);
+        string prevWiId = GetPrevFillWiId(curWiId, ref passedTrans, inWiIds);
         //如果退回上下文且有分支，尝试判断最后一分能否改变着色
         if (returnType == CESEnum_wfTaskReturnType.backToStarter && inWiIds.Count > 1 && !(branchWiIds == null))
         {
-            string switchedWiIds = gyu(prevWiId, inWiIds, ref workItems);
+            string switchedWiIds = ResetJointWiStates(prevWiId, inWiIds, ref workItems);
             if (!string.IsNullOrEmpty(switchedWiIds))
             {
                 foreach (string switchedWiId in switchedWiIds.Split(','))
@@ -564,7 +564,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// 沿着传入的wiId往后找到所有的汇合wi，根据所有可能的汇合wi明细单元格的填报状态重置现有所有qzwi的状态
     /// </summary>
     /// <returns></returns>
-    private string gyu(string startWiId, List<string> branchWiIds, ref cWorkItems workItems)
+    private string ResetJointWiStates(string startWiId, List<string> branchWiIds, ref cWorkItems workItems)
     {
         //切换的所有wiId
         List<string> switchedWiIds = new List<string>();
@@ -580,9 +580,9 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         {
             passedTrans = false;
             inWiIds = new List<string>();
-            prevWiId = gyv(curWiId, ref passedTrans, inWiIds);
+            prevWiId = GetPrevFillWiId(curWiId, ref passedTrans, inWiIds);
             if (inWiIds.Count > 1)
-                gyu(prevWiId, inWiIds, ref workItems);
+                ResetJointWiStates(prevWiId, inWiIds, ref workItems);
             if (string.IsNullOrEmpty(prevWiId) || visitedWiIds.Contains(prevWiId))
                 break;
             visitedWiIds.Add(prevWiId);
@@ -602,10 +602,10 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 branchPassedTrans = false;
                 branchInWiIds = new List<string>();
-                string branchPrevWiId = gyv(curWiId, ref branchPassedTrans, branchInWiIds);
+                string branchPrevWiId = GetPrevFillWiId(curWiId, ref branchPassedTrans, branchInWiIds);
                 if (branchInWiIds.Count > 1)
                 {
-                    string subSwitched = gyu(branchPrevWiId, branchInWiIds, ref workItems);
+                    string subSwitched = ResetJointWiStates(branchPrevWiId, branchInWiIds, ref workItems);
                     if (!string.IsNullOrEmpty(subSwitched))
                         foreach (string subWiId in subSwitched.Split(','))
                             switchedWiIds.Add(subWiId);
@@ -641,7 +641,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// <param name="passedTrans"></param>
     /// <param name="inWiIdList"></param>
     /// <returns></returns>
-    private string gyv(string curWiId, ref bool passedTrans, List<string> inWiIdList = null)
+    private string GetPrevFillWiId(string curWiId, ref bool passedTrans, List<string> inWiIdList = null)
     {
         BOTable s11bo = SubTable("ES_v_PrevWi");
         s11bo.ClearValuesAndFilter();
@@ -678,7 +678,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 else
                 {
                     passedTrans = passedTrans || cWiType == CESEnum_wiType.TransWi;
-                    prevWiId = gyv(prevWiId, ref passedTrans, inWiIdList);
+                    prevWiId = GetPrevFillWiId(prevWiId, ref passedTrans, inWiIdList);
                 }
             }
         }
@@ -693,7 +693,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             if (cWiType == CESEnum_wiType.NormalWi || cWiType == CESEnum_wiType.MultiFillWi || cWiType == CESEnum_wiType.ParallelWi)
                 break;
             passedTrans = passedTrans || cWiType == CESEnum_wiType.TransWi;
-            prevWiId = gyv(prevWiId, ref passedTrans, inWiIdList);
+            prevWiId = GetPrevFillWiId(prevWiId, ref passedTrans, inWiIdList);
             if (!string.IsNullOrEmpty(prevWiId))
                 break;
         }
@@ -769,7 +769,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 wiId = nextWiId_forMulti;
             }
             else
-                gyz(anchorTaskType, rtId, rcId, w.TId, ref nextTaskIds, ref currWf);
+                GetNextTasks(anchorTaskType, rtId, rcId, w.TId, ref nextTaskIds, ref currWf);
 
             // With no next task, the case state becomes 1, but SetProcStateIfDone only applies this once no work
             // item of the process has state 1 or less.
@@ -866,14 +866,14 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// <param name="nextTaskIds"></param>
     /// <param name="nextWf"></param>
     /// <param name="isAuto"></param>
-    internal void gyz(string anchorTaskType, string a_rtId, string a_curRcId, int a_curTaskId, ref string nextTaskIds, ref cWorkflow nextWf, bool isAuto = false)
+    internal void GetNextTasks(string anchorTaskType, string a_rtId, string a_curRcId, int a_curTaskId, ref string nextTaskIds, ref cWorkflow nextWf, bool isAuto = false)
     {
         cWorkflowRepo wfRp = new cWorkflowRepo();
         wfRp.Connect(m_oDba2Local);
         nextWf = wfRp.getTaskNextWf(a_rtId, a_curTaskId);
         if (nextWf == null)
             ThrowError(wfRp.ErrInfo);
-        nextTaskIds = gyz(anchorTaskType, a_rtId, a_curRcId, a_curTaskId, nextWf, isAuto);
+        nextTaskIds = GetNextTasks(anchorTaskType, a_rtId, a_curRcId, a_curTaskId, nextWf, isAuto);
     }
     /// <summary>
     /// 获得下一步可以选择的下级任务列表
@@ -885,7 +885,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
     /// <param name="a_curTaskId"></param>
     /// <param name="nextWf"></param>
     /// <param name="isAuto"></param>
-    private string gyz(string anchorTaskType, string a_rtId, string a_curRcId, int a_curTaskId, cWorkflow nextWf, bool isAuto = false)
+    private string GetNextTasks(string anchorTaskType, string a_rtId, string a_curRcId, int a_curTaskId, cWorkflow nextWf, bool isAuto = false)
     {
         string nextTasks;
         try

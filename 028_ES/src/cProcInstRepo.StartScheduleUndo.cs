@@ -950,11 +950,11 @@ public partial class cProcInstRepo : BOSet1
             // 把要删除的节点从引用表中删除
 
             gxd.deleteUnusedVCharRoutItem(pWorkItem.PiId);
-            // The First value decides which cleanup applies: 0 takes the gyi/gyj/DeleteWiData path, any
+            // The First value decides which cleanup applies: 0 takes the FillDataTablesFromWi/SetLastDoneWiIds/DeleteWiData path, any
             // other value takes the DeleteCaseData/ClearTaskFields path.
             if (pWorkItem.First == 0)
             {
-                gyi(pWorkItem);
+                FillDataTablesFromWi(pWorkItem);
             }
             gxd.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
 
@@ -984,7 +984,7 @@ public partial class cProcInstRepo : BOSet1
             else
             {
                 // 中继项必须等所有子项处理后才可处理
-                gyj(pWorkItem);
+                SetLastDoneWiIds(pWorkItem);
 
                 // 删除workitem的历史记录
                 DeleteWiData(pWorkItem.RtId, pWorkItem.WiId);
