@@ -68,7 +68,7 @@ public partial class cESM : BaseDBOperator
 
                 // 对象规则有可能被修改了，所以需清空之后重新加载
                 rulesCache.Clear();
-                procInstRepo.gxp.Clear();
+                procInstRepo.wiCache.Clear();
                 iRtStateCnt = 0;
 
                 foreach (string sKey in dctToCommit.Keys)

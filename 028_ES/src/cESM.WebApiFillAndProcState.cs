@@ -944,7 +944,7 @@ public partial class cESM : BaseDBOperator
         procInstRepo.ClearRtTablesCache();
         ResetMsgOp();
         delState.Clear();
-        procInstRepo.gxp.Clear();
+        procInstRepo.wiCache.Clear();
     }
     private void ClearRuleCaches()
     {

@@ -28,17 +28,17 @@ using ESBasic.ObjectManagement;
             // Join the base transaction first; the work item and case repositories then join
             // through this object and share its transaction.
             base.JoinTrans(x);
-            this.gxd.JoinTrans(this);
-            this.gxe.JoinTrans(this);
-            this.gxj = sqliteDB;
+            this.wiRepo.JoinTrans(this);
+            this.caseRepo.JoinTrans(this);
+            this.localDB = sqliteDB;
             // Changes state.db on the object read from base.st before the messaging-app stores
             // connect to it, so all three point at ESSystem.
             CESTypeConnState state = base.st;
             state.db = "ESSystem";
             //微信账户仓储
-            this.gxk.Connect(state, "", "");
-            this.gxl.Connect(state, "", "");
-            this.gxm.Connect(state, "", "");
+            this.wxAppRepo.Connect(state, "", "");
+            this.dingAppRepo.Connect(state, "", "");
+            this.fsAppRepo.Connect(state, "", "");
         }
 
         public new void JoinTrans(BaseDBOperator x)
@@ -48,18 +48,18 @@ using ESBasic.ObjectManagement;
             throw new Exception("please call JoinTrans(BaseDBOperator x, LocalDB sqliteDB)");
         }
 
-        private cWorkItemRepo gxd = new cWorkItemRepo();
-        private cRepCaseRepo gxe = new cRepCaseRepo();
-        private Dictionary<string, ESRtTables> gxf = new Dictionary<string, ESRtTables>();
-        private ESStdAutoIds gxh = new ESStdAutoIds();
-        private ESStdAutoIdRepo gxg;
+        private cWorkItemRepo wiRepo = new cWorkItemRepo();
+        private cRepCaseRepo caseRepo = new cRepCaseRepo();
+        private Dictionary<string, ESRtTables> rtTablesCache = new Dictionary<string, ESRtTables>();
+        private ESStdAutoIds stdAutoIds = new ESStdAutoIds();
+        private ESStdAutoIdRepo stdAutoIdRepo;
         //微信小程序参数存储仓储
-        private WxAppRepository gxk = new WxAppRepository();
-        private ESCasePic gxi;
-        private DingAppRepository gxl = new DingAppRepository();
-        private FsAppRepository gxm = new FsAppRepository();
-        private LocalDB gxj;
-        private Dictionary<int, bool> gxn = new Dictionary<int, bool>();
+        private WxAppRepository wxAppRepo = new WxAppRepository();
+        private ESCasePic casePicRepo;
+        private DingAppRepository dingAppRepo = new DingAppRepository();
+        private FsAppRepository fsAppRepo = new FsAppRepository();
+        private LocalDB localDB;
+        private Dictionary<int, bool> mobileAppCache = new Dictionary<int, bool>();
         /// <summary>
         /// Holds buffer fields plus a lock object; code touching these fields is expected to lock
         /// syncRoot.
@@ -83,10 +83,10 @@ using ESBasic.ObjectManagement;
             public object syncRoot = new object();
         }
         private BufferState bufferState = new BufferState();
-        private NoticeBuffer gxo = new NoticeBuffer();
+        private NoticeBuffer noticeBuffer = new NoticeBuffer();
         /// <summary>
         /// 缓存
         /// </summary>
-        internal List<cWorkItem> gxp = new List<cWorkItem>();
+        internal List<cWorkItem> wiCache = new List<cWorkItem>();
     }
 

@@ -329,7 +329,7 @@ using System.Web;
                 {
                     CurWi = this._CreateWi(OpOperator, WtBefTask, WiIds[i], WhichWfId, BefWiId, TargetUserName, "",
                         DateTime.MinValue, DateTime.MinValue, "", false, "", false);
-                    this.gxd.addWi(CurWi);
+                    this.wiRepo.addWi(CurWi);
                 }
                 if (WtBefTask.DataTrans.Count == 0)
                 {
@@ -377,9 +377,9 @@ using System.Web;
                     // Only ordinary hand-ons add to the next task and user lists used by the save
                     // prompt. The user groups are separated by "|" so that _GetSavePrompt can pair
                     // each group with its task.
-                    Pubfunc.f_appItemToList(TmplTask.TName, ref gxo.Text1, ",", false);
-                    Pubfunc.f_appItemToList(WhichFld, ref gxo.Text2, ",", false);
-                    Pubfunc.f_appItemToList(WhichFld, ref gxo.Text3, "|", false);
+                    Pubfunc.f_appItemToList(TmplTask.TName, ref noticeBuffer.Text1, ",", false);
+                    Pubfunc.f_appItemToList(WhichFld, ref noticeBuffer.Text2, ",", false);
+                    Pubfunc.f_appItemToList(WhichFld, ref noticeBuffer.Text3, "|", false);
                 }
                 #endregion
 
@@ -521,7 +521,7 @@ using System.Web;
                             RepCase.LstFiller = OpOperator;
                             RepCase.State = (int)CESEnum_caseState.normal;
                             RepCase.Desc = CaseDesc;
-                            this.gxe.AddCase(ref RepCase, false);
+                            this.caseRepo.AddCase(ref RepCase, false);
                             NewWi = this._CreateWi(OpOperator, TmplTask, wiId, WhichWfId, rcId, WiIds[SelfAccCond], DestTasks[SelfAccCond],
                                 DlDate, RmdTime, CaseDesc, false, "", true);
                             WorkRtTable = SRtTables.ItemById(MainRtTableId);
@@ -562,7 +562,7 @@ using System.Web;
                             {
                                 _CreateWi_Notice(OpOperator, WtBefTask, ref NewWi, fqwiid, CaseDesc, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
                             }
-                            this.gxd.addWi(NewWi);
+                            this.wiRepo.addWi(NewWi);
 
                             //'插入回填数据
                             try
@@ -586,7 +586,7 @@ using System.Web;
                                 //---快速打开 ---------------------
                                 if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), DestTasks[SelfAccCond], ",") == true)
                                 {
-                                    Pubfunc.f_appItemToList(rcId + ":" + wiId, ref gxo.Text5, ",", false);
+                                    Pubfunc.f_appItemToList(rcId + ":" + wiId, ref noticeBuffer.Text5, ",", false);
                                 }
                                 //---发邮件和短信
                                 if (TmplTask.IfSendSms == true || TmplTask.IfSendEmail == true || TmplTask.IfSendNews == true || TmplTask.IfSendWxAndDing == true)
@@ -713,7 +713,7 @@ using System.Web;
                             }
                             if (WtBefTask.QuickOpen == true && Pubfunc.f_itemExists(OpOperator.UserId.ToString(), fqwh.Operator, ",") == true)
                             {
-                                Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref gxo.Text5, ",", false);
+                                Pubfunc.f_appItemToList(fqwh.RcId + ":" + wiId, ref noticeBuffer.Text5, ",", false);
                             }
                             Pubfunc.f_appItemToList(wiId, ref ZgdAccUids, ",", false);
                         }// for i
@@ -782,11 +782,11 @@ using System.Web;
 			                    this._InitPicSet();
 			                    if (AtlField.BaseType == CESEnum_BaseType.esBaseTypePic)
 			                    {
-			                        this.gxi.AddOnePicOrLink(NumCase, DestCaseId, WfTask.RtIdNew, AutoFldValuePrompt, CESEnum_PicOrLink.ePic, myFldValue, _id);
+			                        this.casePicRepo.AddOnePicOrLink(NumCase, DestCaseId, WfTask.RtIdNew, AutoFldValuePrompt, CESEnum_PicOrLink.ePic, myFldValue, _id);
 			                    }
 			                    if (AtlField.BaseType == CESEnum_BaseType.esBaseTypeLink)
 			                    {
-			                        this.gxi.AddOnePicOrLink(NumCase, DestCaseId, WfTask.RtIdNew, AutoFldValuePrompt, CESEnum_PicOrLink.eLink, myFldValue, _id);
+			                        this.casePicRepo.AddOnePicOrLink(NumCase, DestCaseId, WfTask.RtIdNew, AutoFldValuePrompt, CESEnum_PicOrLink.eLink, myFldValue, _id);
 			                    }
 			                    PicOrLinkValues.Add(DestCaseId + "-" + myFldValue);
 			                }
@@ -825,24 +825,24 @@ using System.Web;
 			            continue;
 			        }
 			    }
-			    if (this.gxg == null)
+			    if (this.stdAutoIdRepo == null)
 			    {
-			        this.gxg = new ESStdAutoIdRepo();
-			        this.gxg.JoinTrans(this);
+			        this.stdAutoIdRepo = new ESStdAutoIdRepo();
+			        this.stdAutoIdRepo.JoinTrans(this);
 			    }
 			    AtlField = RtTable.Fields.ItemById(_id);
-			    if (this.gxh.ContainsId(AtlField.StdId) == true)
+			    if (this.stdAutoIds.ContainsId(AtlField.StdId) == true)
 			    {
-			        Std = this.gxh.ItemById(AtlField.StdId);
+			        Std = this.stdAutoIds.ItemById(AtlField.StdId);
 			    }
 			    else
 			    {
-			        Std = this.gxg.GetOne(AtlField.StdId);
+			        Std = this.stdAutoIdRepo.GetOne(AtlField.StdId);
 			        if (Std == null)
 			        {
-			            ThrowError(this.gxg.ErrInfo);
+			            ThrowError(this.stdAutoIdRepo.ErrInfo);
 			        }
-			        this.gxh.Add(Std.Name, Std, AtlField.StdId);
+			        this.stdAutoIds.Add(Std.Name, Std, AtlField.StdId);
 			    }
 			    IfThisNeedNo = AtlField.FldStdList.Item(0).NoBindNoId;
 			    originalFldhasIssuedValue = false;
@@ -859,7 +859,7 @@ using System.Web;
 			            else
 			            {
 			                _bindTo = rs.get_fields("F" + BindTo.BindRtfId.ToString(), "").ToString();
-			                this.gxg.setAutoIdStyle(AtlField.StdId, _bindTo, BindTo.PartId);
+			                this.stdAutoIdRepo.setAutoIdStyle(AtlField.StdId, _bindTo, BindTo.PartId);
 			                if (string.IsNullOrEmpty(_bindTo))
 			                {
 			                    originalFldhasIssuedValue = true;
@@ -872,7 +872,7 @@ using System.Web;
 			    // and a bound value is missing.
 			    if (!(IfThisNeedNo == true && originalFldhasIssuedValue == true))
 			    {
-			        StrId = this.gxg.NewId(Std.Name, m_oConnState.loginInfo.sesId, DestCaseId, DestWiId, 1, OpOperator.UserId);
+			        StrId = this.stdAutoIdRepo.NewId(Std.Name, m_oConnState.loginInfo.sesId, DestCaseId, DestWiId, 1, OpOperator.UserId);
 			        BoTable.SetFldValue(AtlField.RealName, StrId, curRow, false, null, Enum_FldValueState.normal, true);
 			        if (!BoTable.TableName.ToLower().EndsWith("_wi") && !BoTable.TableName.ToLower().EndsWith("_wi]"))// 不在_wi表中记录自动变量
 			        {
@@ -907,11 +907,11 @@ using System.Web;
 		/// </summary>
 		private void _InitPicSet()
 		{
-			if (this.gxi == null)
+			if (this.casePicRepo == null)
 			{
-				this.gxi = new ESCasePic();
-				this.gxi.JoinTrans(this);
-				this.gxi.BeginBatch();
+				this.casePicRepo = new ESCasePic();
+				this.casePicRepo.JoinTrans(this);
+				this.casePicRepo.BeginBatch();
 			}
 		}
 		
@@ -953,7 +953,7 @@ using System.Web;
             string Prompt = Wi.SavePrompt;
             if (Prompt.IndexOf("{vLastMask}") >= 0)
             {
-                Prompt = Prompt.Replace("{vLastMask}", this.gxd.getPrevTaskName(Wi.WiId));
+                Prompt = Prompt.Replace("{vLastMask}", this.wiRepo.getPrevTaskName(Wi.WiId));
             }
             if (Prompt.IndexOf("{vCurMask}") >= 0)
             {

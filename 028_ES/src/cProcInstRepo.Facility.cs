@@ -87,9 +87,9 @@ public partial class cProcInstRepo : BOSet1
         ESRtTables result = null;
         // A cached entry is reused only when it holds tables. A null or empty entry is reloaded,
         // but the Add below would then throw, because the key is already present.
-        if (gxf.ContainsKey(rtId))
+        if (rtTablesCache.ContainsKey(rtId))
         {
-            result = gxf[rtId];
+            result = rtTablesCache[rtId];
             if (result != null && result.Count > 0)
                 return result;
         }
@@ -102,13 +102,13 @@ public partial class cProcInstRepo : BOSet1
         // one table.
         if (result.Count == 0)
             ThrowError("Error in cProcInst._GetRtts: no tables defined on " + rtId);
-        gxf.Add(rtId, result);
+        rtTablesCache.Add(rtId, result);
         return result;
     }
 
     internal void ClearRtTablesCache()
     {
-        gxf.Clear();
+        rtTablesCache.Clear();
     }
 
     /// <summary>
@@ -510,7 +510,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             recolorWiId = "";
             return true;
         }
-        gxd.getNextWis(prevWiId, ref workItems);
+        wiRepo.getNextWis(prevWiId, ref workItems);
         //使自己和NextWiIdList变为newWi，prevWiIdList不变成newWi（因为要跳到已经done的PrevWi）
         if (workItems.ContainsKey(curWiId))
         {
@@ -624,7 +624,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         // Every branch item found is rebuilt through getNextWis and set back to wait.
         foreach (string switchedWiId in switchedWiIds)
         {
-            gxd.getNextWis(switchedWiId, ref workItems);
+            wiRepo.getNextWis(switchedWiId, ref workItems);
             if (workItems.ContainsKey(switchedWiId))
             {
                 workItems.Item(switchedWiId).State = CESEnum_wiState.wiState_Wait;
@@ -702,7 +702,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
     private bool gyw(string wiId, string arg, ref string result)
     {
-        gxd.getWorkItem(wiId);
+        wiRepo.getWorkItem(wiId);
         return false;
     }
 
@@ -717,7 +717,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         // memory at the OnStartProc state with First = 2.
         if (string.IsNullOrEmpty(autoPiId))
         {
-            w = gxd.getWorkItem(wiId);
+            w = wiRepo.getWorkItem(wiId);
         }
         else //auto wi
         {
@@ -731,7 +731,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             w.First = 2;
             w.WiType = CESEnum_wiType.NormalWi;
         }
-        gxd.setWiCompleted(wiId, oper, stopAfterCommit, autoCommitType, w.First, remark);
+        wiRepo.setWiCompleted(wiId, oper, stopAfterCommit, autoCommitType, w.First, remark);
         if (stopAfterCommit)
         {
             //处理自动流程任务的人员信息
@@ -755,7 +755,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             cWfTask task = wfRepo.GetOneTask(w.TId);
             //注册传入参数
             SendDoneNotice(oper, task, w, anchorTaskType, remark);
-            committed = gxd.ExistsComedInSameStageWi(w, oper.UserId);
+            committed = wiRepo.ExistsComedInSameStageWi(w, oper.UserId);
             string rtId = w.RtId;
             string piId = w.PiId;
             string nextTaskIds = "";
@@ -763,7 +763,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             if (w.WiType == CESEnum_wiType.MultiFillWi)
             {
                 string nextWiId_forMulti = "";
-                bool gems_out = gxd.completeVirtualWi(wiId, oper, ref nextWiId_forMulti, ref nextTaskIds, ref currWf, rcId, anchorTaskType);
+                bool gems_out = wiRepo.completeVirtualWi(wiId, oper, ref nextWiId_forMulti, ref nextTaskIds, ref currWf, rcId, anchorTaskType);
                 if (!gems_out)
                     return;
                 wiId = nextWiId_forMulti;
@@ -777,11 +777,11 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
             {
                 SetProcStateIfDone(piId, 1);
                 if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                    prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
+                    prompt = _GetSavePrompt(w, noticeBuffer.Text1, noticeBuffer.Text3);
                 return;
             }
             // A read-only parallel item stops here whenever existsWiOfTasks reports true for these next tasks.
-            if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && gxd.existsWiOfTasks(rcId, nextTaskIds))
+            if (w.IfReadOnly && w.WiType == CESEnum_wiType.ParallelWi && wiRepo.existsWiOfTasks(rcId, nextTaskIds))
                 return;
             Dictionary<int, string> presetFillers = new Dictionary<int, string>();
             string[] parts = null;
@@ -831,8 +831,8 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
                 }
             }
             if (!string.IsNullOrEmpty(w.SavePrompt) && prompt != "@")
-                prompt = _GetSavePrompt(w, gxo.Text1, gxo.Text3);
-            message = gxo.Text4;
+                prompt = _GetSavePrompt(w, noticeBuffer.Text1, noticeBuffer.Text3);
+            message = noticeBuffer.Text4;
         }
     }
 

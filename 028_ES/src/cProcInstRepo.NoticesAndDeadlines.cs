@@ -183,16 +183,16 @@ public partial class cProcInstRepo : BOSet1
 
     private void ResetNoticeBuffer()
     {
-        this.gxo.Text1 = "";
-        this.gxo.Text2 = "";
-        this.gxo.Text3 = "";
-        this.gxo.Text4 = "";
-        this.gxo.Text5 = "";
+        this.noticeBuffer.Text1 = "";
+        this.noticeBuffer.Text2 = "";
+        this.noticeBuffer.Text3 = "";
+        this.noticeBuffer.Text4 = "";
+        this.noticeBuffer.Text5 = "";
     }
 
     internal cWorkItem GetWorkItem(string wiId)
     {
-        return this.gxd.getWorkItem(wiId);
+        return this.wiRepo.getWorkItem(wiId);
     }
     /// <summary>
     /// Stops every case in the comma-separated rcIds, for example "a,b" becomes the SQL list
@@ -224,11 +224,11 @@ public partial class cProcInstRepo : BOSet1
         string[] arr_rcId = rcIds.Split(',');
         foreach (string rcId in arr_rcId)
         {
-            cRepCase cRepCase = this.gxe.GetOne(rcId);
+            cRepCase cRepCase = this.caseRepo.GetOne(rcId);
             if (cRepCase != null)
             {
                 string rtId = cRepCase.RtId;
-                string todoWiId = this.gxd.GetTodoWiId(rcId);
+                string todoWiId = this.wiRepo.GetTodoWiId(rcId);
                 if (!string.IsNullOrEmpty(todoWiId))
                 {
                     string[] arr_wiId = todoWiId.Split(',');
@@ -329,7 +329,7 @@ public partial class cProcInstRepo : BOSet1
     }
     /// <summary>
     /// Checks whether any instant-messaging app is configured for the current application. The
-    /// answer is cached per appId in gxn and is not refreshed here. A feature level below 3 returns
+    /// answer is cached per appId in mobileAppCache and is not refreshed here. A feature level below 3 returns
     /// false without caching.
     /// </summary>
     private bool HasImApp()
@@ -340,9 +340,9 @@ public partial class cProcInstRepo : BOSet1
         }
 
         int appId = this.st.loginInfo.appId;
-        if (this.gxn.ContainsKey(appId))
+        if (this.mobileAppCache.ContainsKey(appId))
         {
-            return this.gxn[appId];
+            return this.mobileAppCache[appId];
         }
 
         //一次性查询减少sql查询
@@ -351,18 +351,18 @@ public partial class cProcInstRepo : BOSet1
         List<FsApp_> lst_fs = null;
         // Each later lookup runs only when the earlier ones found nothing, so at most three
         // queries run on a cache miss.
-        lst_wx = this.gxk.GetAll(appId);
+        lst_wx = this.wxAppRepo.GetAll(appId);
         if (lst_wx.Count == 0)
         {
-            lst_ding = this.gxl.GetAll(appId);
+            lst_ding = this.dingAppRepo.GetAll(appId);
             if (lst_ding.Count == 0)
             {
-                lst_fs = this.gxm.GetAll(appId);
+                lst_fs = this.fsAppRepo.GetAll(appId);
             }
         }
 
-        this.gxn.Add(appId, lst_wx != null && lst_wx.Count > 0 || (lst_ding != null && lst_ding.Count > 0) || (lst_fs != null && lst_fs.Count > 0));
-        return this.gxn[appId];
+        this.mobileAppCache.Add(appId, lst_wx != null && lst_wx.Count > 0 || (lst_ding != null && lst_ding.Count > 0) || (lst_fs != null && lst_fs.Count > 0));
+        return this.mobileAppCache[appId];
 
     }
     /// <summary>

@@ -688,7 +688,7 @@ public partial class cProcInstRepo : BOSet1
         // given.
         if (pBOs.Count == 0)
         {
-            gxd.getNextWis(wiId, ref pBOs);
+            wiRepo.getNextWis(wiId, ref pBOs);
         }
 
         foreach (cWorkItem bo in pBOs)
@@ -710,7 +710,7 @@ public partial class cProcInstRepo : BOSet1
     internal bool HasDoneWorkItem(string wiId)
     {
         cWorkItems bos = new cWorkItems();
-        gxd.getNextWis(wiId, ref bos);
+        wiRepo.getNextWis(wiId, ref bos);
         foreach (cWorkItem bo in bos)
         {
             // Only other items count, and those with hom set are ignored. One completed or saved
@@ -759,7 +759,7 @@ public partial class cProcInstRepo : BOSet1
                 if (bo1.WiType == CESEnum_wiType.ParallelWi && bo1.RcId != bo.RcId)
                 {
                     DeleteCaseData(bo1.RtId, bo1.RcId, "");
-                    gxe.ResetState(bo1.RcId);
+                    caseRepo.ResetState(bo1.RcId);
                     Pubfunc.f_appItemToList(bo1.RcId, ref pFinExecRcs, ",");
                 }
             }
@@ -776,7 +776,7 @@ public partial class cProcInstRepo : BOSet1
         // nextWi and are complete drop back to Wait.
         if (bo.hon)
         {
-            gxd.deleteVirtualWi(bo);
+            wiRepo.deleteVirtualWi(bo);
             foreach (cWorkItem bo2 in pBOs)
             {
                 if (!bo2.hom && bo2.IfReadOnly)
@@ -792,15 +792,15 @@ public partial class cProcInstRepo : BOSet1
         {
             //处理流程图中的节点被删除
             string msg = "";
-            // CanDelete is checked before any row is removed, so a refusal throws before gxd.deleteWorkItem
+            // CanDelete is checked before any row is removed, so a refusal throws before wiRepo.deleteWorkItem
             // changes anything.
             if (!CanDelete(bo, pBOs, ref msg)) //判定该节点是否可删除
             {
                 ThrowError(msg);
             }
-            if (!gxd.deleteWorkItem(bo, ref pFinExecWis)) //删除节点关联表中的记录并修改关联节点状态
+            if (!wiRepo.deleteWorkItem(bo, ref pFinExecWis)) //删除节点关联表中的记录并修改关联节点状态
             {
-                ThrowError(gxd.ErrInfo);
+                ThrowError(wiRepo.ErrInfo);
             }
             DeleteWiData(bo.RtId, bo.WiId);
             if (!string.IsNullOrEmpty(realBackWis))
@@ -810,7 +810,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     bo1 = pBOs.Item(realInWis[i]);
                     Pubfunc.f_removeItemFromList(wiId, ref bo1.prevWi, ",");
-                    gxd.deleteVirtualWi(bo1);
+                    wiRepo.deleteVirtualWi(bo1);
                 }
             }
             foreach (cWorkItem bo2 in pBOs)
@@ -827,7 +827,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 DeleteWiData(bo.RtId, bo.WiId);
                 DeleteCaseData(bo.RtId, bo.RcId, "");
-                gxe.ResetState(bo.RcId);
+                caseRepo.ResetState(bo.RcId);
                 Pubfunc.f_appItemToList(bo.RcId, ref pFinExecRcs, ",");
             }
             // The item leaves pBOs only after all its references have been processed. Its id is
@@ -941,7 +941,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     DeleteCaseData(backWi.RtId, backWi.RcId, "");
                     // 并行流的矩阵节点需要重新计算状态
-                    gxe.ResetState(backWi.RcId);
+                    caseRepo.ResetState(backWi.RcId);
                     Pubfunc.f_appItemToList(backWi.RcId, ref pFinExecRcs, ",");
                 }
             }
@@ -949,14 +949,14 @@ public partial class cProcInstRepo : BOSet1
 
             // 把要删除的节点从引用表中删除
 
-            gxd.deleteUnusedVCharRoutItem(pWorkItem.PiId);
+            wiRepo.deleteUnusedVCharRoutItem(pWorkItem.PiId);
             // The First value decides which cleanup applies: 0 takes the FillDataTablesFromWi/SetLastDoneWiIds/DeleteWiData path, any
             // other value takes the DeleteCaseData/ClearTaskFields path.
             if (pWorkItem.First == 0)
             {
                 FillDataTablesFromWi(pWorkItem);
             }
-            gxd.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
+            wiRepo.reStartWorkItem(pWorkItem, ref pBOs, pDelFromQry);
 
             // Items collected in realBackWis still list pWorkItem in prevWi. The id is stripped from
             // each of them here, and each is then saved through deleteVirtualWi.
@@ -968,7 +968,7 @@ public partial class cProcInstRepo : BOSet1
                 {
                     backWi1 = pBOs.Item(arrRealBackWis[i]);
                     Pubfunc.f_removeItemFromList(pWorkItem.WiId, ref backWi1.prevWi, ",");
-                    gxd.deleteVirtualWi(backWi1);
+                    wiRepo.deleteVirtualWi(backWi1);
                 }
             }
 

@@ -61,7 +61,7 @@ public partial class cProcInstRepo : BOSet1
                     // A startTask with no resolved handler falls back to the ComBy of the work
                     // item found by getOne. If there is none, it falls back to the logged-in user, so
                     // a start task never lacks a handler.
-                    cWorkItem tiWi = gxd.getOne(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
+                    cWorkItem tiWi = wiRepo.getOne(piId, curWiId, cwt.TId, CESEnum_wiState.wiState_Com);
                     if (tiWi != null && tiWi.ComBy != 0)
                     {
                         coStrInt = tiWi.ComBy.ToString();
@@ -109,11 +109,11 @@ public partial class cProcInstRepo : BOSet1
             }
 
             //待办任务、待办Coms返回参数
-            Pubfunc.f_appItemToList(cwt.TName, ref gxo.Text1, ",", false);
+            Pubfunc.f_appItemToList(cwt.TName, ref noticeBuffer.Text1, ",", false);
             // The same handler string is appended with "," and with "|", so the second list can
             // keep one group per task.
-            Pubfunc.f_appItemToList(coStrInt, ref gxo.Text2, ",", false);
-            Pubfunc.f_appItemToList(coStrInt, ref gxo.Text3, "|", false);
+            Pubfunc.f_appItemToList(coStrInt, ref noticeBuffer.Text2, ",", false);
+            Pubfunc.f_appItemToList(coStrInt, ref noticeBuffer.Text3, "|", false);
 
             return createdWiId;
         }
@@ -164,7 +164,7 @@ public partial class cProcInstRepo : BOSet1
         if (cwt.TType == CESEnum_wfTaskType.transTask)
         {
             cTmpRepo ctr = new cTmpRepo(m_oConnState, "", "");
-            ctr.PrepareLocalTemplate(gxj, cwt.RtIdNew);
+            ctr.PrepareLocalTemplate(localDB, cwt.RtIdNew);
             createdWiId = OprEvtNewWis(cwt, oper, coStrInt, piId, defId, curWiId, val, tm);
         }
 
@@ -857,12 +857,12 @@ public partial class cProcInstRepo : BOSet1
              || curTask.IfSendWxAndDing
              )
         {
-            // Notices receive wi by ref before it is passed to gxd.addWi, so any change made while
+            // Notices receive wi by ref before it is passed to wiRepo.addWi, so any change made while
             // building them is in what addWi receives.
             _CreateWi_Notice(oper, curTask, ref wi, val, tm, null, null, null, null, CESEnum_ImQSourceType.wfTodo);
 
         }
-        gxd.addWi(wi);
+        wiRepo.addWi(wi);
 
         return wiid;
 

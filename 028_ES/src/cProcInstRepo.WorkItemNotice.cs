@@ -544,7 +544,7 @@ public partial class cProcInstRepo : BOSet1
 
         
         // 创建数据到数据库
-        gxd.addWi(wis);
+        wiRepo.addWi(wis);
      
 
         return piids;
@@ -579,7 +579,7 @@ public partial class cProcInstRepo : BOSet1
         wix = _CreateWi(opUser, wft, piidx, piId, rcid, piids, "", default(System.DateTime), default(System.DateTime), "", true, piids, false);
 
         wis.Add(wix.WiId, wix, 0);
-        gxd.addWi(wis);
+        wiRepo.addWi(wis);
 
         return piids;
     }
@@ -595,14 +595,14 @@ public partial class cProcInstRepo : BOSet1
 
         bool find = false;
         cWorkItem dest = null;
-        cWorkItems wis = gxd.getWorkItemsBelongToP(wft, wfPath, ref find);
+        cWorkItems wis = wiRepo.getWorkItemsBelongToP(wft, wfPath, ref find);
         if (wis.Count == 0)
         {
             // When the stored lookup finds none, items created earlier in this run and not yet
             // claimed are used, and the first one is marked claimed.
-            if (gxp.Exists(w => w.TId == wft.TId && w.hhb == 0))
+            if (wiCache.Exists(w => w.TId == wft.TId && w.hhb == 0))
             {
-                wis.AddRange(gxp.FindAll(w => w.hhb == 0 && w.TId == wft.TId));
+                wis.AddRange(wiCache.FindAll(w => w.hhb == 0 && w.TId == wft.TId));
                 wis[0].hhb++;
             }
         }
@@ -656,8 +656,8 @@ public partial class cProcInstRepo : BOSet1
             
             // The item is saved first and then kept in memory, so later branches in the same run
             // find it without a query.
-            gxd.addWi(dest); // 先插入数据库
-            gxp.Add(dest);
+            wiRepo.addWi(dest); // 先插入数据库
+            wiCache.Add(dest);
         }
         else
         {
@@ -666,11 +666,11 @@ public partial class cProcInstRepo : BOSet1
             if (!Pubfunc.f_itemExists(uids, dest.subWi, ","))
             {   // 待处理的人数加 1
                 // Adds the handlers so the joint item counts one more pending branch.
-                gxd.addSubWi(ref dest, uids);
+                wiRepo.addSubWi(ref dest, uids);
             }
         }
 
-        gxd.completeWi(op, wft, dest, ref cases, ref wf, desc);
+        wiRepo.completeWi(op, wft, dest, ref cases, ref wf, desc);
        
         return dest.WiId;
     }
@@ -710,11 +710,11 @@ public partial class cProcInstRepo : BOSet1
         ts.HasSpecialFld(ref hasPic, ref hasLink, ref hasAtt, ref atts, ref hasFmt, ref atts, ref hasAtt);
         if (hasPic)
         {
-            gxi.CopyCasePicsOrLinks(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.ePic);
+            casePicRepo.CopyCasePicsOrLinks(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.ePic);
         }
         if (hasLink)
         {
-            gxi.CopyCasePicsOrLinks(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.eLink);
+            casePicRepo.CopyCasePicsOrLinks(fromRcId, rcId, rtId, sha, CESEnum_PicOrLink.eLink);
         }
         if(hasFmt)
         {
