@@ -486,7 +486,7 @@ public class ESDelTaskRepo : ESAutoTaskRepo
 			bool flag2 = false;
 			if (!string.IsNullOrEmpty(condSpec))
 			{
-				cRuleAgent.akj(condSpec, ref pSql, ref ESParams, false, false, true);
+				cRuleAgent.PrepareSql(condSpec, ref pSql, ref ESParams, false, false, true);
 				pSql = SqlHelper.MakeSql(pSql, ESParams, m_oConnState.dbmsType, "");
 			}
 			string text = "";

@@ -686,7 +686,7 @@ public class ESResaveTaskRepo : ESAutoTaskRepo
         cESParams cps = new cESParams();
         if (!string.IsNullOrEmpty(cond))
         {
-            itfl.akj(cond, ref strcond, ref cps);
+            itfl.PrepareSql(cond, ref strcond, ref cps);
 
             // Parameters are merged into the SQL text so the result can be wrapped as a plain
             // subquery.

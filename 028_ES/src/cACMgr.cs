@@ -482,7 +482,7 @@ public class cACMgr: BaseDBOperator
                     }
                     fldName = "";
                     oParams.Clear();
-                    rb.akj(expSpec, ref fldName, ref oParams, false, false, true, null, Enum_RuleType.eRuleQry);
+                    rb.PrepareSql(expSpec, ref fldName, ref oParams, false, false, true, null, Enum_RuleType.eRuleQry);
                     s = sSql + string.Format(" and exists (select 1 from ({0}) a where a.ExcelServerRcId=ES_RepCase.RcId)",
                      fldName);
                     s = SqlHelper.MakeSql(s, oParams, m_oConnState.dbmsType, "", false, false);

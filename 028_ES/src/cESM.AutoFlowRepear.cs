@@ -149,18 +149,18 @@ public partial class cESM : BaseDBOperator
 
         if (!string.IsNullOrEmpty(wiId))
         {
-            sharedRuleAgent.ajo.Clear();
+            sharedRuleAgent.sysVarValues.Clear();
             if (ifAdd)
             {
-                sharedRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_Starter, oper.UserName);
+                sharedRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_Starter, oper.UserName);
             }
             else
             {
-                sharedRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_Starter, procInstRepo.GetStarterName(rcId));
+                sharedRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_Starter, procInstRepo.GetStarterName(rcId));
             }
         }
 
-        string actionName = sharedRuleAgent.alv(lockAndHiddenInf.IndexSpec, ResourceExternal.LoadResString(53135, "FinishFlow"));
+        string actionName = sharedRuleAgent.FillSpecText(lockAndHiddenInf.IndexSpec, ResourceExternal.LoadResString(53135, "FinishFlow"));
         if (actionName.Contains("<T"))
         {
             ThrowError("Error in cESM._CaseSave: " + ResourceExternal.ErrMsg(53136));

@@ -511,10 +511,10 @@ using System.Collections.Generic;
             }
             agent.InitForApp(rtId, userId, rcId, kk, wftName, null, null, true);
             cRules execRules = rules;
-            // Rules that read server data skip alm; command-list and local rules go through it.
+            // Rules that read server data skip PrepareRulesRtTables; command-list and local rules go through it.
             if (dataIn != Enum_DataIn.eDataInServerDB)
             {
-                agent.alm(execRules, dataIn);
+                agent.PrepareRulesRtTables(execRules, dataIn);
             }
             CLDBCommon.IESRecordset rs = null;
             try
@@ -545,7 +545,7 @@ using System.Collections.Generic;
                     // type always runs.
                     if (rule.RuleType != Enum_RuleType.eRuleNewWord || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logUnknow || m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                     {
-                        if (!agent.alo(rule, dataIn, ref rs, ref reSaveIds, serverSide, isLocal))
+                        if (!agent.ExecRule(rule, dataIn, ref rs, ref reSaveIds, serverSide, isLocal))
                         {
                             ThrowError(agent.ErrInfo);
                         }

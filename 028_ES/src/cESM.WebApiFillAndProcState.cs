@@ -182,7 +182,7 @@ public partial class cESM : BaseDBOperator
             {
                 string expr1 = "";
                 cESParams ps = new cESParams();
-                sharedRuleAgent.akj(expr, ref expr1, ref ps, false, dataIn != Enum_DataIn.eDataInLocalDB, distinct, this.m_oDba, Enum_RuleType.eRuleQry);
+                sharedRuleAgent.PrepareSql(expr, ref expr1, ref ps, false, dataIn != Enum_DataIn.eDataInLocalDB, distinct, this.m_oDba, Enum_RuleType.eRuleQry);
                 expr1 = SqlHelper.MakeSql(expr1, ps, m_oConnState.dbmsType, "", false, false);
                 rs = m_oDba.CommitQuery(expr1, null);
                 using (rs)

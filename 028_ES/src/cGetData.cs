@@ -2191,7 +2191,7 @@ public class cGetData : BOSet
                     }
                     ruleSql = "";
                     ruleParams.Clear();
-                    ruleAgent.akj(expSpec, ref ruleSql, ref ruleParams, false, false, true, null, Enum_RuleType.eRuleQry);
+                    ruleAgent.PrepareSql(expSpec, ref ruleSql, ref ruleParams, false, false, true, null, Enum_RuleType.eRuleQry);
                     rowSql += " and exists (select 1 from ({0}) a where a.ExcelServerRcId=ES_RepCase.RcId)";
                     rowSql = string.Format(rowSql, ruleSql);
                     rowSql = SqlHelper.MakeSql(rowSql, ruleParams, m_oConnState.dbmsType, "", false, false);

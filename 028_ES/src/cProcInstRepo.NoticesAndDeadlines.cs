@@ -142,16 +142,16 @@ public partial class cProcInstRepo : BOSet1
         cRuleAgent ra = new cRuleAgent();
         ra.Connect(base.m_oConnState, "", base.m_sLocalDbKey);
         ra.InitForApp(task.RtId, oper.UserId, wi.RcId, keyId, task.TName, null, null, true);
-        ra.ajo.Clear();
-        ra.ajo.Add(RulePubFunc.cst_SysVar_tmpName, task.RtName);
-        ra.ajo.Add(RulePubFunc.cst_SysVar_currentTask, task.TName);
-        ra.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, caseDesc);
-        ra.ajo.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
+        ra.sysVarValues.Clear();
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_tmpName, task.RtName);
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_currentTask, task.TName);
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_caseDesc, caseDesc);
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
         // Dates not after 1900-01-01 count as "no deadline", and message 35543 is shown in their
         // place.
-        ra.ajo.Add(RulePubFunc.cst_SysVar_DlDate, (wi.DlDate > new DateTime(1900, 1, 1)) ? wi.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
-        ra.ajo.Add(RulePubFunc.cst_SysVar_userTodo, userNames);
-        ra.ajo.Add(RulePubFunc.cst_SysVar_ComBy, oper.UserName);
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_DlDate, (wi.DlDate > new DateTime(1900, 1, 1)) ? wi.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_userTodo, userNames);
+        ra.sysVarValues.Add(RulePubFunc.cst_SysVar_ComBy, oper.UserName);
 
         string subject = "";
         string mailBody = "";
@@ -175,8 +175,8 @@ public partial class cProcInstRepo : BOSet1
             // Fills subject and body with the task's "done" templates; the rule agent then expands
             // the system variables added above.
             task.Notices.hcf(CESEnum_wftNoticeType.done, ref subject, ref mailBody);
-            string logInfo = ra.alv(mailBody, ResourceExternal.ErrMsg(35553, new string[] { task.TName }));
-            string log = ra.alv(subject, ResourceExternal.ErrMsg(35554, new string[] { task.TName }));
+            string logInfo = ra.FillSpecText(mailBody, ResourceExternal.ErrMsg(35553, new string[] { task.TName }));
+            string log = ra.FillSpecText(subject, ResourceExternal.ErrMsg(35554, new string[] { task.TName }));
             this._CreateWiEmail(wi.WiId, mailTo, log, logInfo, wi.RcId);
         }
     }
@@ -613,18 +613,18 @@ public partial class cProcInstRepo : BOSet1
                 cWfTask cWfTask = tasksByTids.ItemById(cWorkItem.TId);
                 ESRtTables eSRtTables = eSRtTableRepo.GetRtTablesOnRt(cWfTask.RtId, false);
                 cRuleAgent.InitForApp(cWfTask.RtId, cWorkItem.CreBy, cWorkItem.RcId, "", cWfTask.TName, eSRtTables, null, false);
-                cRuleAgent.ajo.Clear();
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_tmpName, all.Item(cWfTask.RtId).RtName);
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_currentTask, cWfTask.TName);
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, cWorkItem.Desc);
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_CreBy, cWorkItem.CreByName);
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_DlDate, (cWorkItem.DlDate > new DateTime(1900, 1, 1)) ? cWorkItem.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
-                cRuleAgent.ajo.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.toId);
+                cRuleAgent.sysVarValues.Clear();
+                cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_tmpName, all.Item(cWfTask.RtId).RtName);
+                cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_currentTask, cWfTask.TName);
+                cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_caseDesc, cWorkItem.Desc);
+                cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_CreBy, cWorkItem.CreByName);
+                cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_DlDate, (cWorkItem.DlDate > new DateTime(1900, 1, 1)) ? cWorkItem.DlDate.ToString() : base.GetErrMsg(35543, new string[0]));
+                cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.toId);
                 string text2 = "";
                 string text3 = "";
                 cWfTask.Notices.hcf(CESEnum_wftNoticeType.deadLine, ref text2, ref text3);
-                string mailBody = cRuleAgent.alv(text3, ResourceExternal.ErrMsg(35556, new string[] { cWfTask.TName }));
-                string log = cRuleAgent.alv(text2, ResourceExternal.ErrMsg(35557, new string[] { cWfTask.TName }));
+                string mailBody = cRuleAgent.FillSpecText(text3, ResourceExternal.ErrMsg(35556, new string[] { cWfTask.TName }));
+                string log = cRuleAgent.FillSpecText(text2, ResourceExternal.ErrMsg(35557, new string[] { cWfTask.TName }));
                 this._CreateWiEmail(cWorkItem.WiId, cWorkItem.MailTo, log, mailBody, cWorkItem.RcId);
                 // The next reminder time is written only after the notice has been sent.
                 this.UpdateRemindTime(cWorkItem, cWfTask);

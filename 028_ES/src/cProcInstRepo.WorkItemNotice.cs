@@ -67,15 +67,15 @@ public partial class cProcInstRepo : BOSet1
                 wft.TName, null,null, true);
         }
 
-        ra1.ajo.Clear();
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
+        ra1.sysVarValues.Clear();
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_CreBy, wi.CreByName);
         // #28775 限至
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_DlDate, wi.DlDate > new System.DateTime(1900, 1, 1) ? wi.DlDate.ToString() : GetErrMsg(35543, new string[0]));
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_userTodo, rusNames);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_ComBy, opUser.UserName);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_DlDate, wi.DlDate > new System.DateTime(1900, 1, 1) ? wi.DlDate.ToString() : GetErrMsg(35543, new string[0]));
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_userTodo, rusNames);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_ComBy, opUser.UserName);
         string smTxt;
         string smTxt1;
         string ntTxt;
@@ -91,7 +91,7 @@ public partial class cProcInstRepo : BOSet1
             // The same smTxt and smTxt1 buffers are reused by every channel, so each branch must
             // load its own template before using them.
             wft.Notices.hcf(CESEnum_wftNoticeType.sms, ref smTxt, ref smTxt1);
-            ntTxt = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35550, wft.TName));
+            ntTxt = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35550, wft.TName));
             _CreateWiSms(wi.WiId, rus, ntTxt);
         }
 
@@ -117,8 +117,8 @@ public partial class cProcInstRepo : BOSet1
                 // smTxt1 becomes the body and smTxt the subject; each gets a resource fallback
                 // built from the task name when its template is empty.
                 wft.Notices.hcf(CESEnum_wftNoticeType.Todo, ref smTxt, ref smTxt1);
-                ntTxt = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35551, wft.TName));
-                ntTxt1 = ra1.alv(smTxt, ResourceExternal.ErrMsg(35552, wft.TName));
+                ntTxt = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35551, wft.TName));
+                ntTxt1 = ra1.FillSpecText(smTxt, ResourceExternal.ErrMsg(35552, wft.TName));
                 // 替换其中的列值
                 if(rs != null)
                 {
@@ -135,7 +135,7 @@ public partial class cProcInstRepo : BOSet1
             wft.Notices.hcf(CESEnum_wftNoticeType.news, ref smTxt, ref smTxt1);
             // RemindText is set on the work item itself, so it carries the text the queue methods
             // read; the later WeChat/DingTalk branch overwrites it.
-            wi.RemindText = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35555, wft.TName));
+            wi.RemindText = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35555, wft.TName));
             _CreateWiImq(wi, rus, op);
             // When deadline reminders are on, a second queue entry is added whose send time is the
             // item's remind time, not now.
@@ -150,7 +150,7 @@ public partial class cProcInstRepo : BOSet1
         if (wft.IfSendWxAndDing && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.wxAndding) && HasImApp())
         {
             wft.Notices.hcf(CESEnum_wftNoticeType.wxAndding, ref smTxt, ref smTxt1);
-            wi.RemindText = ra1.alv(smTxt1, ResourceExternal.ErrMsg(35558, wft.TName));
+            wi.RemindText = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35558, wft.TName));
             _CreateWiWxAndDing(wi, rus, op);
             if (wft.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)
             {
@@ -227,19 +227,19 @@ public partial class cProcInstRepo : BOSet1
         cRuleAgent ra1 = new cRuleAgent();
         ra1.Connect(m_oConnState, "", m_sLocalDbKey);
         ra1.InitForApp(wft.RtId, opUser.UserId, rcid, kk, wft.TName, null, null, true);
-        ra1.ajo.Clear();
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_CreBy, createName);
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_DlDate, dlDate > new System.DateTime(1900, 1, 1) ? dlDate.ToString() : GetErrMsg(35543, new string[0]));
-        ra1.ajo.Add(RulePubFunc.cst_SysVar_userTodo, "");
+        ra1.sysVarValues.Clear();
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_tmpName, wft.RtName);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_currentTask, wft.TName);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_caseDesc, rcDesc);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_CreBy, createName);
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_DlDate, dlDate > new System.DateTime(1900, 1, 1) ? dlDate.ToString() : GetErrMsg(35543, new string[0]));
+        ra1.sysVarValues.Add(RulePubFunc.cst_SysVar_userTodo, "");
         // 发邮件需要 逐个
         cWorkItem wi1 = null;
         for (int j = 0; j < wis.Count; j++)
         {
             wi1 = wis.Item(j);
-            ra1.ajo[RulePubFunc.cst_SysVar_userTodo] = wi1.toId;
+            ra1.sysVarValues[RulePubFunc.cst_SysVar_userTodo] = wi1.toId;
             // users is passed as null, so every item reloads its own handlers from the database.
             _CreateWi_Notice(opUser, wft, ref wi1, kk, rcDesc, ra1, null);
         }

@@ -84,7 +84,7 @@ public class cRuleAgent:BaseDBOperator
         }
     }
 
-    internal Dictionary<string, object> ajo = new Dictionary<string, object>();
+    internal Dictionary<string, object> sysVarValues = new Dictionary<string, object>();
     public void InitForApp(string rtId = "", int userId = 0, string rcId = "", string kk = "", string taskName = "", ESRtTables rtts = null, cRules rules = null, bool getRuleCycle = true)
     {
         if (!string.IsNullOrEmpty(rtId))
@@ -377,7 +377,7 @@ public class cRuleAgent:BaseDBOperator
         }
     }
 
-    internal void akj(string spec, ref string sql, ref cESParams ps, bool noRtts = false, bool useDb = false, bool distinctFromSelf = true, IDBAccessor dbaSrc = null, Enum_RuleType ruleType= Enum_RuleType.eRuleQry)
+    internal void PrepareSql(string spec, ref string sql, ref cESParams ps, bool noRtts = false, bool useDb = false, bool distinctFromSelf = true, IDBAccessor dbaSrc = null, Enum_RuleType ruleType= Enum_RuleType.eRuleQry)
     {
         try
         {
@@ -847,7 +847,7 @@ public class cRuleAgent:BaseDBOperator
                     string sql = "";
                     cESParams ps = new cESParams();
                     IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-                    akj(m_oRuleQry.m_oRuleSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
+                    PrepareSql(m_oRuleQry.m_oRuleSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, srvDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                     rsParams = srvDba.CommitQuery(sql, null, null, true);
                     DBHelper.CasePicLinkDownloadUrlEncryptSM3_rs(rsParams, "");
@@ -877,13 +877,13 @@ public class cRuleAgent:BaseDBOperator
                     preSpec = preSpec.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab_NotMS, tmpTab);
                     if (preSpec != "")
                     {
-                        akj(preSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
+                        PrepareSql(preSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                         m_oDba.ExecSql(ref sql, ps);
                     }
 
                     if (m_oRuleQry.m_oRuleSpec_ExecSql != "")
                     {
-                        akj(m_oRuleQry.m_oRuleSpec_ExecSql, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
+                        PrepareSql(m_oRuleQry.m_oRuleSpec_ExecSql, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                         sql = SqlHelper.MakeSql(sql, ps, m_oDba.DBMSType, "", false, false);
                         IESRecordset procRs = m_oDba.CommitQuery(sql, ps, null, false);
                         using (procRs)
@@ -912,7 +912,7 @@ public class cRuleAgent:BaseDBOperator
                     string tmpTab = "#" + cRuleBase.cst_Tmp_ProcRecordsetTab.Substring(1) + Pubfunc.RandomNumber(6);
                     spec = spec.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
                     string fillSpec = m_oRuleQry.m_oRuleSpec_ExecSql.Replace(cRuleBase.cst_Tmp_ProcRecordsetTab, tmpTab);
-                    akj(fillSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
+                    PrepareSql(fillSpec, ref sql, ref ps, false, false, m_oRuleQry.DistinctFromSelf, m_oDba, m_oRuleQry.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oDba.DBMSType, "", false, false);
                     m_oDba.ExecSql(ref sql, ps);
                 }
@@ -1124,7 +1124,7 @@ public class cRuleAgent:BaseDBOperator
                 string sql = "";
                 cESParams ps = new cESParams();
                 IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-                akj(rule.m_oRuleSpec, ref sql, ref ps, false, false, rule.DistinctFromSelf, srvDba, rule.RuleType);
+                PrepareSql(rule.m_oRuleSpec, ref sql, ref ps, false, false, rule.DistinctFromSelf, srvDba, rule.RuleType);
                 sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
                 rsParams = srvDba.CommitQuery(sql, null, null, true);
             }
@@ -1150,7 +1150,7 @@ public class cRuleAgent:BaseDBOperator
             string sql = "";
             cESParams ps = new cESParams();
             IDBAccessor srvDba = DBHelper.CreateDba(m_oConnState);
-            akj(paramSpec, ref sql, ref ps, false, false, distinctFromSelf, srvDba, Enum_RuleType.eRuleQry);
+            PrepareSql(paramSpec, ref sql, ref ps, false, false, distinctFromSelf, srvDba, Enum_RuleType.eRuleQry);
             sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false, false);
             rs = srvDba.CommitQuery(sql, null, null, true);
             if (rs.eof)
@@ -2499,7 +2499,7 @@ public class cRuleAgent:BaseDBOperator
         string sql = "";
         cESParams ps = new cESParams();
         InitForApp(rtId, userId, rcId);
-        akj(spec, ref sql, ref ps);
+        PrepareSql(spec, ref sql, ref ps);
         DBMSTypes t = m_oConnState.dbmsType;
         if (m_oDba != null)
         {
@@ -2511,7 +2511,7 @@ public class cRuleAgent:BaseDBOperator
         return sql;
     }
 
-    internal void alm(cRules rules, Enum_DataIn dataIn)
+    internal void PrepareRulesRtTables(cRules rules, Enum_DataIn dataIn)
     {
         XmlElement rtts = m_oXmlDoc.CreateElement("rtts");
         MergeRuleRtts(ref rtts, rules, dataIn,true);
@@ -2580,7 +2580,7 @@ public class cRuleAgent:BaseDBOperator
         }
     }
 
-    internal bool alo(cRuleBase ru, Enum_DataIn d, ref IESRecordset a, ref string baseCaxCNFile, bool forWiQry = false, bool select0_for_cax = false)
+    internal bool ExecRule(cRuleBase ru, Enum_DataIn d, ref IESRecordset a, ref string baseCaxCNFile, bool forWiQry = false, bool select0_for_cax = false)
     {
         try
         {
@@ -2621,7 +2621,7 @@ public class cRuleAgent:BaseDBOperator
                 case Enum_RuleType.eRuleNewWord:
                 case Enum_RuleType.eRuleWebApiWriter:
                     execDba = DBHelper.CreateDba(m_oConnState);
-                    akj(ru.RuleSpec, ref sql, ref ps, false, useDb,ru.DistinctFromSelf, execDba, ru.RuleType);
+                    PrepareSql(ru.RuleSpec, ref sql, ref ps, false, useDb,ru.DistinctFromSelf, execDba, ru.RuleType);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false
                         , false);
                     a = execDba.CommitQuery(sql, null, "", true);
@@ -2739,7 +2739,7 @@ public class cRuleAgent:BaseDBOperator
                 case Enum_RuleType.eRuleMail:
                 case Enum_RuleType.eRuleUser:
                     execDba = DBHelper.CreateDba(m_oConnState);
-                    akj(ru.RuleSpec, ref sql, ref ps, false, useDb, true, execDba);
+                    PrepareSql(ru.RuleSpec, ref sql, ref ps, false, useDb, true, execDba);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false
                         , false);
                     a = execDba.CommitQuery(sql, null, "", true);
@@ -2750,14 +2750,14 @@ public class cRuleAgent:BaseDBOperator
                         return true;
                     }
 
-                    akj(ru.RuleSpec, ref sql, ref ps, false, false, true);
+                    PrepareSql(ru.RuleSpec, ref sql, ref ps, false, false, true);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false
                         , false);
                     execDba.ExecSql(ref sql, null, "", true, 0);
                     break;
                 default:
                     bool distinctFromSelf = ru.RuleType == Enum_RuleType.eRuleMessage ? ru.DistinctFromSelf : true;
-                    akj(ru.RuleSpec, ref sql, ref ps, false, useDb, distinctFromSelf, execDba);
+                    PrepareSql(ru.RuleSpec, ref sql, ref ps, false, useDb, distinctFromSelf, execDba);
                     sql = SqlHelper.MakeSql(sql, ps, m_oConnState.dbmsType, "", false
                         , false);
 
@@ -3172,7 +3172,7 @@ public class cRuleAgent:BaseDBOperator
         dbaDest.ExecSql(ref sql, ps, "", true);
     }
 
-    internal string alv(string sSpec, string logicSpec)
+    internal string FillSpecText(string sSpec, string logicSpec)
     {
         try
         {
@@ -3238,9 +3238,9 @@ public class cRuleAgent:BaseDBOperator
             {
                 vName = "";
 
-                if (ajo.ContainsKey(s))
+                if (sysVarValues.ContainsKey(s))
                 {
-                    vName = ajo[s].ToString();
+                    vName = sysVarValues[s].ToString();
                 }
                 else 
                 {
@@ -3333,7 +3333,7 @@ public class cRuleAgent:BaseDBOperator
         }
     }
 
-    internal string alw(cRuleCadWriter rule, string caxLocalDb = "", object caller = null)
+    internal string ExportCax(cRuleCadWriter rule, string caxLocalDb = "", object caller = null)
     {
         IDBAccessor dDba = null;//在此处创建独立的数据库连接
         IESRecordset record = null;

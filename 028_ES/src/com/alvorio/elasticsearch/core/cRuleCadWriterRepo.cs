@@ -377,7 +377,7 @@ namespace com.alvorio.elasticsearch.core
                 cRuleAgent agent = new cRuleAgent();
                 agent.Connect(this.m_oConnState);
                 agent.InitForApp("",this.m_oConnState.loginInfo.userId);
-                string desc = agent.alw(ru, sCaxDbFile,caller);
+                string desc = agent.ExportCax(ru, sCaxDbFile,caller);
                 if (string.IsNullOrEmpty(desc)) 
                 { 
                     SetErr(agent.ErrInfo);
