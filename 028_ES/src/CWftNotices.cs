@@ -74,7 +74,7 @@ using System.Xml;
     }   // function Default
 
 
-    internal void hcf(CESEnum_wftNoticeType noticeType, ref string title, ref string spec)
+    internal void GetNotice(CESEnum_wftNoticeType noticeType, ref string title, ref string spec)
     {
         title = "";
         spec = "";

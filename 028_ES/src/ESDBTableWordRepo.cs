@@ -1058,7 +1058,7 @@ public class ESDBTableWordRepo : BOSet
                 case CESEnum_StdType.stdTree://树形菜单
                     ESStdTreeRepo tde = new ESStdTreeRepo();
                     tde.Connect(m_oConnState, "", "");
-                    stdId = tde.doz((System.Xml.XmlElement)emStd, stdName);
+                    stdId = tde.ImportFromXml((System.Xml.XmlElement)emStd, stdName);
                     if (stdId == 0)
                     {
                         SetErr(tde.ErrInfo);

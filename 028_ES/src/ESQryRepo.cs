@@ -944,7 +944,7 @@ public class ESQryRepo : cBORepo
     /// </summary>
     private bool AddQry(ref cESQry x)
     {
-        x.bgi(m_oConnState);
+        x.BuildSpec(m_oConnState);
       
         if (string.IsNullOrEmpty(x.Spec))
         {
@@ -968,7 +968,7 @@ public class ESQryRepo : cBORepo
     /// </summary>
     private bool UpdateQry(ref cESQry x)
     {
-        x.bgi(m_oConnState);
+        x.BuildSpec(m_oConnState);
         if (string.IsNullOrEmpty(x.Spec))
         {
             ThrowError(x.ErrInfo);
@@ -1766,7 +1766,7 @@ public class ESQryRepo : cBORepo
             // bgi regenerates the specs, optionally replacing a table name and field names. Only
             // the filter and spec columns of ES_FillStd, and Expr and JoinCond of each sub-tab
             // matched by StdId and DtId, are written back, in one transaction.
-            x.bgi(m_oConnState, replaceDtName, replaceFldNames);
+            x.BuildSpec(m_oConnState, replaceDtName, replaceFldNames);
 
             BOTable subTable = SubTable("ES_FillStd");
             subTable.ClearValues();

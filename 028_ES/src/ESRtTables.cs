@@ -192,7 +192,7 @@ public class ESRtTables : BOList<ESRtTable>
     //add a table object to Items and Names colections
     public void Add(ESRtTable item)
     {
-        // The table's name is the string key, so a later rename leaves the key stale until csb
+        // The table's name is the string key, so a later rename leaves the key stale until ReindexByName
         // rebuilds the collection.
         this.Add(item.Name, item, item.Id); // Add a string key and object to collection
     }
@@ -216,7 +216,7 @@ public class ESRtTables : BOList<ESRtTable>
         }
     }
 
-    internal void csb()
+    internal void ReindexByName()
     {
         int iNum = 0;
         // The items are copied out first because Clear below empties the collection while they are

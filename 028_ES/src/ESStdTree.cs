@@ -175,7 +175,7 @@ public class ESStdTree : StdBase
         if (!string.IsNullOrEmpty(oldTabName))
         {
             // Table references are renamed only when an old table name is given.
-            Ds.dls(oldTabName, NewTabName);
+            Ds.RenameDt(oldTabName, NewTabName);
         }
 
         //Filter的处理
@@ -255,14 +255,14 @@ public class ESStdTree : StdBase
     }
 
     /// <summary>
-    /// dok
+    /// BuildExpSpec
     /// </summary>
     /// <param name="st"></param>
     /// <param name="strRuleId"></param>
     /// <param name="dtFilter"></param>
     /// <param name="selFlds"></param>
     /// <param name="selFldsTypes"></param>
-    internal void dok(CESTypeConnState st, string strRuleId = "", string dtFilter = "", string selFlds = "", string selFldsTypes = "")
+    internal void BuildExpSpec(CESTypeConnState st, string strRuleId = "", string dtFilter = "", string selFlds = "", string selFldsTypes = "")
     {
         //根据不同规则配置表对象
         cRuleQry ruleQry = new cRuleQry();
@@ -347,7 +347,7 @@ public class ESStdTree : StdBase
     public string GetSql(CESTypeConnState st)
     {
         // Runs with no rule id, no extra filter and no selected fields.
-        this.dok(st);
+        this.BuildExpSpec(st);
         return ExpSpec;
     }
 

@@ -873,7 +873,7 @@ public class ESTmpWordRepo : cBORepo
                     {
                         ESStdTreeRepo repo = new ESStdTreeRepo();
                         repo.Connect(this.m_oConnState);
-                        stdid = repo.doz((XmlElement)n, stdname);
+                        stdid = repo.ImportFromXml((XmlElement)n, stdname);
                         if (stdid == 0)
                             SetErr(repo.ErrInfo);
                     }

@@ -88,7 +88,7 @@ public class IDBMDM : IDBM20
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
 			{
-				manageTool = fbn();
+				manageTool = GetManageToolPath();
 				if (string.IsNullOrEmpty(manageTool))
 				{
 					SetErr("Not Found $DM_HOME", CESEnum_ErrType.Customed, "");
@@ -257,7 +257,7 @@ public class IDBMDM : IDBM20
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
 			{
-				manageTool = fbn();
+				manageTool = GetManageToolPath();
 				if (string.IsNullOrEmpty(manageTool))
 				{
 					SetErr("Not Found $DM_HOME", CESEnum_ErrType.Customed, "");
@@ -431,7 +431,7 @@ public class IDBMDM : IDBM20
 		throw new Exception("未实现");
 	}
  
-    private string fbn()
+    private string GetManageToolPath()
     {
         return Environment.GetEnvironmentVariable("DM_HOME");
     }

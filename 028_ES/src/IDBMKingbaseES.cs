@@ -159,7 +159,7 @@ public class IDBMKingbaseES : IDBM20
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
 			{
-				manageTool = fbo();
+				manageTool = GetManageToolPath();
 			}
 			if (manageTool == "")
 			{
@@ -348,7 +348,7 @@ public class IDBMKingbaseES : IDBM20
 			#region manageTool
 			if (string.IsNullOrEmpty(manageTool))
 			{
-				manageTool = fbo();
+				manageTool = GetManageToolPath();
 			}
 			if (manageTool == "")
 			{
@@ -391,7 +391,7 @@ public class IDBMKingbaseES : IDBM20
 	}
  
 	// 获取管理工具路径。
-	private string fbo()
+	private string GetManageToolPath()
 	{
 		string sql = "SELECT TOP 1 sourcefile FROM sys_settings WHERE SOURCE='configuration file'";
 		using (var dba = DBHelper.CreateDba(this.m_oConnState))

@@ -468,7 +468,7 @@ public partial class cESM : BaseDBOperator
                 stdRefNames = stdRefs[eachTree.Id.ToString()];
                 if (!string.IsNullOrEmpty(stdRefNames))
                 {
-                    if (!treeRepo.dos(eachTree, stdRefNames, refDBTableIds, tables))
+                    if (!treeRepo.RefreshFldFilters(eachTree, stdRefNames, refDBTableIds, tables))
                         throw new ESProgException(treeRepo.ErrDescription);
                     Pubfunc.f_appItemToList(stdRefNames, ref retIds, ",");
                 }
@@ -1011,7 +1011,7 @@ public partial class cESM : BaseDBOperator
 
             bool RetV = CommitTrans(ref isLocalTransOpen);
             if (RetV)
-                ts.csb();
+                ts.ReindexByName();
 
             return RetV;
         }

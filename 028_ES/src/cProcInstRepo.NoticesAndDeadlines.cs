@@ -174,7 +174,7 @@ public partial class cProcInstRepo : BOSet1
             }
             // Fills subject and body with the task's "done" templates; the rule agent then expands
             // the system variables added above.
-            task.Notices.hcf(CESEnum_wftNoticeType.done, ref subject, ref mailBody);
+            task.Notices.GetNotice(CESEnum_wftNoticeType.done, ref subject, ref mailBody);
             string logInfo = ra.FillSpecText(mailBody, ResourceExternal.ErrMsg(35553, new string[] { task.TName }));
             string log = ra.FillSpecText(subject, ResourceExternal.ErrMsg(35554, new string[] { task.TName }));
             this._CreateWiEmail(wi.WiId, mailTo, log, logInfo, wi.RcId);
@@ -622,7 +622,7 @@ public partial class cProcInstRepo : BOSet1
                 cRuleAgent.sysVarValues.Add(RulePubFunc.cst_SysVar_userTodo, cWorkItem.toId);
                 string text2 = "";
                 string text3 = "";
-                cWfTask.Notices.hcf(CESEnum_wftNoticeType.deadLine, ref text2, ref text3);
+                cWfTask.Notices.GetNotice(CESEnum_wftNoticeType.deadLine, ref text2, ref text3);
                 string mailBody = cRuleAgent.FillSpecText(text3, ResourceExternal.ErrMsg(35556, new string[] { cWfTask.TName }));
                 string log = cRuleAgent.FillSpecText(text2, ResourceExternal.ErrMsg(35557, new string[] { cWfTask.TName }));
                 this._CreateWiEmail(cWorkItem.WiId, cWorkItem.MailTo, log, mailBody, cWorkItem.RcId);

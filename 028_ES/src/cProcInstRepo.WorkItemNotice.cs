@@ -90,7 +90,7 @@ public partial class cProcInstRepo : BOSet1
         {
             // The same smTxt and smTxt1 buffers are reused by every channel, so each branch must
             // load its own template before using them.
-            wft.Notices.hcf(CESEnum_wftNoticeType.sms, ref smTxt, ref smTxt1);
+            wft.Notices.GetNotice(CESEnum_wftNoticeType.sms, ref smTxt, ref smTxt1);
             ntTxt = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35550, wft.TName));
             _CreateWiSms(wi.WiId, rus, ntTxt);
         }
@@ -116,7 +116,7 @@ public partial class cProcInstRepo : BOSet1
             {
                 // smTxt1 becomes the body and smTxt the subject; each gets a resource fallback
                 // built from the task name when its template is empty.
-                wft.Notices.hcf(CESEnum_wftNoticeType.Todo, ref smTxt, ref smTxt1);
+                wft.Notices.GetNotice(CESEnum_wftNoticeType.Todo, ref smTxt, ref smTxt1);
                 ntTxt = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35551, wft.TName));
                 ntTxt1 = ra1.FillSpecText(smTxt, ResourceExternal.ErrMsg(35552, wft.TName));
                 // 替换其中的列值
@@ -132,7 +132,7 @@ public partial class cProcInstRepo : BOSet1
         // 发新闻
         if(wft.IfSendNews && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.news))
         {
-            wft.Notices.hcf(CESEnum_wftNoticeType.news, ref smTxt, ref smTxt1);
+            wft.Notices.GetNotice(CESEnum_wftNoticeType.news, ref smTxt, ref smTxt1);
             // RemindText is set on the work item itself, so it carries the text the queue methods
             // read; the later WeChat/DingTalk branch overwrites it.
             wi.RemindText = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35555, wft.TName));
@@ -149,7 +149,7 @@ public partial class cProcInstRepo : BOSet1
         // condition to pass.
         if (wft.IfSendWxAndDing && wft.Notices.ContainsId((int)CESEnum_wftNoticeType.wxAndding) && HasImApp())
         {
-            wft.Notices.hcf(CESEnum_wftNoticeType.wxAndding, ref smTxt, ref smTxt1);
+            wft.Notices.GetNotice(CESEnum_wftNoticeType.wxAndding, ref smTxt, ref smTxt1);
             wi.RemindText = ra1.FillSpecText(smTxt1, ResourceExternal.ErrMsg(35558, wft.TName));
             _CreateWiWxAndDing(wi, rus, op);
             if (wft.DLType.IfRemind != CESEnum_wfrmdManner.noRemind)

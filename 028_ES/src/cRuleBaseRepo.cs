@@ -1126,7 +1126,7 @@ public class cRuleBaseRepo : BOSet
                         // the child repo's error.
                         ThrowError(qryRepo.ErrInfo);
                     }
-                    xmlElement.AppendChild(qry.aye(doc));
+                    xmlElement.AppendChild(qry.ToXmlElement(doc));
                     break;
                 case Enum_RuleType.eRuleUpd:
                     upd = updRepo.GetOne(rule.RuleId);

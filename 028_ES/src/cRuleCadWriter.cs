@@ -167,7 +167,7 @@ public class cRuleCadWriter_FillManner : BOList<cRuleCadWriter_Fill>
     #endregion
 
     #region 方法
-    internal void arc(string replaceDtName = "", string replaceFldNames = "")
+    internal void ReplaceNameInContent(string replaceDtName = "", string replaceFldNames = "")
     {
         #region 如果新旧中间没有空格分开, 说明不需要替换
         // When both replacement arguments are empty, nothing is renamed and the description is
@@ -432,7 +432,7 @@ public class cRuleCadWriter : cRuleBase
 
         base._ReplaceNameInContent(replaceDtName, replaceFldNames);
 
-        FillManner.arc(replaceDtName, replaceFldNames);
+        FillManner.ReplaceNameInContent(replaceDtName, replaceFldNames);
 
 
         if (!string.IsNullOrEmpty(JoinCond))

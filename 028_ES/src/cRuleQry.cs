@@ -1433,7 +1433,7 @@ public class cRuleQry : cRuleBase
     /// Serializes the rule. Booleans are written as "1"/"0" and enums as their integer values. The
     /// fill settings are appended as a child element.
     /// </summary>
-    internal XmlElement aye(XmlDocument xmlDoc)
+    internal XmlElement ToXmlElement(XmlDocument xmlDoc)
     {
         XmlElement xmlRule = xmlDoc.CreateElement("Rule");
         xmlRule.SetAttribute("RuleName", this.RuleName);

@@ -32,7 +32,7 @@ public abstract class BOSet1 : BOSet
         m_oDba2Local = DBHelper.CreateDba2Local(m_sLocalDbKey, "");
     }
 
-    internal void my(IDBAccessor b)
+    internal void SetLocalDba(IDBAccessor b)
     {
         m_oDba2Local = b;
     }

@@ -130,7 +130,7 @@ namespace CLDBESCore_X64
         }
 
         ///<summary>Comma-separated ids of saved fields that are no longer in the region</summary>
-        internal string cuo()
+        internal string RemovedFldIds()
         {
             // Returns an empty string when no saved field has been removed. A comma goes only
             // between ids, so removed ids 4 and 9 give "4,9".

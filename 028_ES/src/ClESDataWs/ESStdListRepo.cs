@@ -1308,7 +1308,7 @@ namespace ClESDataWs
                     var xeTree = (XmlElement)xeFld.LastChild;
                     ESStdTreeRepo treeRepo = new ESStdTreeRepo();
                     treeRepo.Connect(m_oConnState);
-                    fld.TreeId = treeRepo.doz(xeTree, fld.TreeName);
+                    fld.TreeId = treeRepo.ImportFromXml(xeTree, fld.TreeName);
                     fld.TreeFldId = Pubfunc.getNodeAttr(xeFld, "TreeFldId", 0);
                 }
                 if (fld.FldId != 0)

@@ -209,7 +209,7 @@ namespace ECLBO
             if (string.IsNullOrEmpty(odtName) && string.IsNullOrEmpty(ndtName))
                 return;
             if (!string.IsNullOrEmpty(odtName))
-                this.Ds.dls(odtName, ndtName);
+                this.Ds.RenameDt(odtName, ndtName);
 
             if (!string.IsNullOrEmpty(this.Ds.DtFilter))
             {

@@ -44,7 +44,7 @@ namespace ES
         /// to A. DtName changes only on an exact match with the first part. DtFilter is rewritten
         /// even when only relaToReal is given.
         /// </summary>
-        internal void dls(string realToAlias = "", string relaToReal = "")
+        internal void RenameDt(string realToAlias = "", string relaToReal = "")
         {
             if (string.IsNullOrEmpty(realToAlias)&&string.IsNullOrEmpty(relaToReal))
                 return;
@@ -566,7 +566,7 @@ namespace ES
             // already renamed DtName.
             if(!String.IsNullOrEmpty(realToAlias))
             {
-                Ds.dls(realToAlias, relaToReal);
+                Ds.RenameDt(realToAlias, relaToReal);
             }
             if(!String.IsNullOrEmpty(relaToReal))
             {

@@ -98,7 +98,7 @@ namespace ES
             }
             if (!string.IsNullOrEmpty(dataDic))
             {
-                Ds.dls(dataDic, chgdList);
+                Ds.RenameDt(dataDic, chgdList);
             }
             if (!string.IsNullOrEmpty(chgdList))
             {
@@ -130,7 +130,7 @@ namespace ES
                     }
 
                     RulePubFunc.ParseChangdFldName(s, ref sOldDt, ref sOldFld, ref sNewFld);
-                    // This runs after Ds.dls, so each entry is checked against the table name as
+                    // This runs after Ds.RenameDt, so each entry is checked against the table name as
                     // it stands after that call. Entries for other tables are skipped.
                     if (sOldDt != Ds.DtName)
                     {
@@ -198,7 +198,7 @@ namespace ES
         }
 
         private ESType_RuleRelation ruleRelation = new ESType_RuleRelation();
-        internal XmlElement dms(XmlDocument xmlDoc)
+        internal XmlElement ToXmlElement(XmlDocument xmlDoc)
         {
             XmlElement xmlObj = xmlDoc.CreateElement("std");
 
@@ -228,7 +228,7 @@ namespace ES
         {
             // A throwaway document only supplies the element; its outer XML is returned.
             XmlDocument xmldoc = new XmlDocument();
-            XmlElement xmlobj = dms(xmldoc);
+            XmlElement xmlobj = ToXmlElement(xmldoc);
             return xmlobj.OuterXml;
         }
     }

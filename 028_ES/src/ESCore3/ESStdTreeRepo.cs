@@ -150,7 +150,7 @@ namespace ESCore3
 
             #region 引用数据项
             // Field references are never saved through this set. They are only read, for the
-            // reference count, and updated directly by dos.
+            // reference count, and updated directly by RefreshFldFilters.
             AddSubTable("ES_RTF_STD", "ES_v_RtfStd", "", "", true, Enum_SaveAction.none, Enum_RelaType.One2Many, "", "");
 
             AddFldInSub("ES_RTF_STD", "StdId", CLDBCommon.ESDataTypes.esdtInt, "", "", 0, true, CESEnum_SysId.none, false, "",
@@ -481,7 +481,7 @@ namespace ESCore3
                 if (x.Ds.DsType == 1)
                 {
                     //不能用x.CheckValidOfUpd了，因为两个指针会使油改变
-                    x.dok(m_oConnState, "", "", "", "");
+                    x.BuildExpSpec(m_oConnState, "", "", "", "");
                 }
                 // The Id is taken before the transaction starts and before WriteBO, so the main
                 // row and every detail row carry the same new StdId.
@@ -534,7 +534,7 @@ namespace ESCore3
         /// touches through relation. It throws ESUserInputException with the query's own message
         /// when no text can be produced.
         /// </summary>
-        internal string dor(ESStdTree tree, ref ESType_RuleRelation relation, string rtId = "", string extraFilter = "")
+        internal string GetNodesQry(ESStdTree tree, ref ESType_RuleRelation relation, string rtId = "", string extraFilter = "")
         {
             cRuleQry qry;
 
@@ -610,13 +610,13 @@ namespace ESCore3
             try
             {
                 string expSpec;
-                // The spec is captured before dok recompiles it, so the comparison below sees
+                // The spec is captured before BuildExpSpec recompiles it, so the comparison below sees
                 // whether recompiling changed it.
                 expSpec = x.ExpSpec;
                 if (x.Ds.DsType == 1)
                 {
                     //不能用x.CheckValidOfUpd了，因为两个指针会使油改变
-                    x.dok(m_oConnState, "", "", "", "");
+                    x.BuildExpSpec(m_oConnState, "", "", "", "");
                 }
                 x.RefreshDesigner_(m_oConnState);
                 WriteBO(x);
@@ -625,11 +625,11 @@ namespace ESCore3
                 {
                     return false;
                 }
-                // dos is called after Update has written Expr, so the ExpSpec that dos overwrites
+                // RefreshFldFilters is called after Update has written Expr, so the ExpSpec that RefreshFldFilters overwrites
                 // on x is not saved to the main row.
                 if (x.ExpSpec != expSpec)
                 {
-                    if (!dos(x, "", "", ""))
+                    if (!RefreshFldFilters(x, "", "", ""))
                     {
                         return false;
                     }
@@ -678,7 +678,7 @@ namespace ESCore3
         /// <param name="dtName"></param>
         /// <param name="fldNames"></param>
         /// <returns></returns>
-        internal bool dos(ESStdTree tree, string rtfIds = "", string dtName = "", string fldNames = "")
+        internal bool RefreshFldFilters(ESStdTree tree, string rtfIds = "", string dtName = "", string fldNames = "")
         {
             try
             {
@@ -733,7 +733,7 @@ namespace ESCore3
                                 dtName, fldNames);
                             table.SetFldValue("Filter", filter, index: i);
                         }
-                        tree.dok(m_oConnState, rtId, filter, dtName, fldNames);
+                        tree.BuildExpSpec(m_oConnState, rtId, filter, dtName, fldNames);
                         filterSpec = tree.ExpSpec;
                         objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tree.Id.ToString(), tree.hmg.RelaRtts, tree.hmg.RelaRtfs,
                                 tree.hmg.RelaDataTables, tree.hmg.RelaDataFields, filterRtfId.ToString());
@@ -910,7 +910,7 @@ namespace ESCore3
                     JoinTrans(dba);
                 }
 
-                x.dok(m_oConnState, "", "", replaceDtName, replaceFldNames);
+                x.BuildExpSpec(m_oConnState, "", "", replaceDtName, replaceFldNames);
                 MainTable.ClearValues();
                 MainTable.SetFldValue("StdId", x.Id, x.Id);
                 MainTable.SetFldValue("Filter", x.Ds.DtFilter);
@@ -923,9 +923,9 @@ namespace ESCore3
                 {
                     ThrowError(MainTable.ErrInfo);
                 }
-                // The main row is written before dos, because dos overwrites x.ExpSpec with field
+                // The main row is written before RefreshFldFilters, because RefreshFldFilters overwrites x.ExpSpec with field
                 // filter specs.
-                if (!dos(x, "", replaceDtName, replaceFldNames))
+                if (!RefreshFldFilters(x, "", replaceDtName, replaceFldNames))
                 {
                     ThrowError(ErrInfo);
                 }
@@ -1097,7 +1097,7 @@ namespace ESCore3
                 {
                     for (int j = 0; j < gradeCount; j++)
                     {
-                        // Grade j is read by position, so column j must be grade j. dor adds the
+                        // Grade j is read by position, so column j must be grade j. GetNodesQry adds the
                         // grade fields to FillManner in the same order.
                         kParts[j] = rs.get_fields(j, "").ToString();//Excel预定适配
                     }
@@ -1203,7 +1203,7 @@ namespace ESCore3
                 {
                     // The recordset can carry columns aliased "k" and "v". When there is no "v"
                     // column, the code and display values are read by the tree's own field names,
-                    // which is how dor names them for this style.
+                    // which is how GetNodesQry names them for this style.
                     if (rs.TryGetFieldIndex("v") >= 0)
                     {
                         k = rs.get_fields("k", "").ToString();//Excel预定适配
@@ -1298,7 +1298,7 @@ namespace ESCore3
                 List<string> pendingFks = new List<string>();
                 while (!rs.eof)
                 {
-                    // For this style dor aliases the columns "fk", "k" and "v", so they are read
+                    // For this style GetNodesQry aliases the columns "fk", "k" and "v", so they are read
                     // by those names and not by the tree's field names.
                     id = rs.get_fields("k", "").ToString();//Excel预定适配
                     v_ = rs.get_fields("v", "").ToString();
@@ -1454,7 +1454,7 @@ namespace ESCore3
         /// name already exists, its Id is returned and nothing is changed, so importing the same
         /// node again is harmless.
         /// </summary>
-        internal int doz(System.Xml.XmlElement node, string name)
+        internal int ImportFromXml(System.Xml.XmlElement node, string name)
         {
             ESStdTree tree;
             System.Xml.XmlElement valsNode;

@@ -342,7 +342,7 @@ namespace ESCore3
 
             if (!String.IsNullOrEmpty(dsChgOldFullName))
             {
-                this.Ds.dls(dsChgOldFullName, dsChgValue);
+                this.Ds.RenameDt(dsChgOldFullName, dsChgValue);
                 for (int i = 0; i < this.SubTabCount(); i++)
                 {
                     this.GetSubTab(i).ReplaceDtName(dsChgOldFullName, dsChgValue);
@@ -418,10 +418,10 @@ namespace ESCore3
 
         public void RefreshSpec(CESTypeConnState st)
         {
-            this.bgi(st);
+            this.BuildSpec(st);
         }
 
-        internal void bgi(CESTypeConnState conn, String dsChgOldFullName = "", String dsChgValue = "")
+        internal void BuildSpec(CESTypeConnState conn, String dsChgOldFullName = "", String dsChgValue = "")
         {
             // The order here matters. Each statement builder renames its own fields first, and
             // ApplyFldNameChanges runs last, after the statements are built.

@@ -932,7 +932,7 @@ namespace ES.Data.ESDesigner.ESRepo
                         this.ThrowError(string.Format("Tree {0} is not bind on field {1}", tr.Name, cfg.Name));
                     }
 
-                    tr.dok(this.m_oConnState, rtId, foundStd.StdFilter);
+                    tr.BuildExpSpec(this.m_oConnState, rtId, foundStd.StdFilter);
                     foundStd.StdFilterSpec = tr.ExpSpec;
                     if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tr.Id.ToString(), tr.hmg.RelaRtts, tr.hmg.RelaRtfs,
                         tr.hmg.RelaDataTables, tr.hmg.RelaDataFields, rtfId.ToString()))
@@ -2355,7 +2355,7 @@ namespace ES.Data.ESDesigner.ESRepo
                     case CESEnum_StdType.stdTree:
                         ESStdTreeRepo oTreeRepo = new ESStdTreeRepo();
                         oTreeRepo.Connect(this.m_oConnState);
-                        stdId = oTreeRepo.doz(stdE, stdName);
+                        stdId = oTreeRepo.ImportFromXml(stdE, stdName);
                         if (stdId == 0)
                         {
                             SetErr(oTreeRepo.ErrInfo);
