@@ -9,9 +9,9 @@ using System.Linq;
 
 public class ESMbCore20 : BOSet
 {
-    private string fil;
-    private MbFuncInfoRepository fim;
-    private MbInventoryListRepository fin;
+    private string localDbKey;
+    private MbFuncInfoRepository funcInfoRepo;
+    private MbInventoryListRepository inventoryListRepo;
 
     public ESMbCore20()
     { }
@@ -20,9 +20,9 @@ public class ESMbCore20 : BOSet
         : this()
     {
         this.Connect(b, "", "");
-        this.fil = c;
-        this.fim = new MbFuncInfoRepository(b);
-        this.fin = new MbInventoryListRepository(b, false);
+        this.localDbKey = c;
+        this.funcInfoRepo = new MbFuncInfoRepository(b);
+        this.inventoryListRepo = new MbInventoryListRepository(b, false);
     }
 
     

@@ -241,7 +241,7 @@ public class ESQryRepo : cBORepo
             if (oSubTable.GetFldValue<int>("ObjId", i) == aclQry.ObjId)
             {
                 aclQry.Id = oSubTable.GetFldValue<int>("StdId", i);
-                aclQry.hla = aclQry.Id;
+                aclQry.Id_0 = aclQry.Id;
                 aclQry.Ds.DsType = oSubTable.GetFldValue<int>("DsType", i);
                 aclQry.Ds.DtId = oSubTable.GetFldValue<int>("DtId", i);
                 aclQry.Ds.DtFilter = oSubTable.GetFldValue<string>("Filter", i);
@@ -253,7 +253,7 @@ public class ESQryRepo : cBORepo
                 aclQry.HasGrp = (oSubTable.GetFldValue<int>("HasGrp", i) != 0);
                 aclQry.AutoRmd = (oSubTable.GetFldValue<int>("AutoRmd", i) != 0);
                 aclQry.TaskId = oSubTable.GetFldValue<int>("TaskId", i);
-                aclQry.bfs = aclQry.TaskId;
+                aclQry.TaskId_0 = aclQry.TaskId;
                 aclQry.RmdByIm = (oSubTable.GetFldValue<int>("RmdByIm", i) != 0);
                 aclQry.RmdByMail =(oSubTable.GetFldValue<int>("RmdByEmail", i) != 0);
                 aclQry.RmdBySm = (oSubTable.GetFldValue<int>("RmdBySm", i) != 0);
@@ -417,7 +417,7 @@ public class ESQryRepo : cBORepo
 
     /// <summary>
     /// Copies the query into the table buffers: one ES_FillStd row and one ES_StdQry row at index
-    /// 0, then the field, link and sub-tab rows. hla and bfs hold Id and TaskId as GetBO_Qry loaded
+    /// 0, then the field, link and sub-tab rows. Id_0 and TaskId_0 hold Id and TaskId as GetBO_Qry loaded
     /// them.
     /// </summary>
     private void SetBO_Qry(cESQry x)
@@ -429,7 +429,7 @@ public class ESQryRepo : cBORepo
 
         int rowId = 0;
         BOTable subTable = SubTable("ES_FillStd");
-        subTable.SetFldValue("StdId", x.Id, x.hla, rowId);
+        subTable.SetFldValue("StdId", x.Id, x.Id_0, rowId);
         subTable.SetFldValue("StdName", x.Name, x.Name_0, rowId);
         // Rows written here always have StdType 6.
         subTable.SetFldValue("StdType", 6, 6, rowId);
@@ -444,13 +444,13 @@ public class ESQryRepo : cBORepo
         // ES_StdQry receives only its own columns. Values such as StdName, Filter and Expr reach
         // the database through ES_FillStd above.
         subTable = SubTable("ES_StdQry");
-        subTable.SetFldValue("StdId", x.Id, x.hla, rowId);
+        subTable.SetFldValue("StdId", x.Id, x.Id_0, rowId);
         subTable.SetFldValue("ObjId", x.ObjId, rowId);
 
         subTable.SetFldValue("HasGrp", x.HasGrp ? 1 : 0, rowId);
         subTable.SetFldValue("QryNo", x.No, rowId);
         subTable.SetFldValue("AutoRmd", x.AutoRmd ? 1 : 0, rowId);
-        subTable.SetFldValue("TaskId", x.TaskId, x.bfs, rowId);
+        subTable.SetFldValue("TaskId", x.TaskId, x.TaskId_0, rowId);
         subTable.SetFldValue("RmdByIm", x.RmdByIm ? 1 : 0, rowId);
         subTable.SetFldValue("RmdByEmail", x.RmdByMail ? 1 : 0, rowId);
         subTable.SetFldValue("RmdBySm", x.RmdBySm ? 1 : 0, rowId);
@@ -680,7 +680,7 @@ public class ESQryRepo : cBORepo
     private void LoadSchedule(ref cESQry aclQry)
     {
         // A null schedule throws with the task repository's error. A schedule no longer in the
-        // database clears TaskId and bfs, so the next Save creates a new task instead of updating
+        // database clears TaskId and TaskId_0, so the next Save creates a new task instead of updating
         // a missing one.
         if (aclQry.TaskId!=0)
         {
@@ -690,7 +690,7 @@ public class ESQryRepo : cBORepo
             if (!sche.ExistsInDB)
             {
                 aclQry.TaskId = 0;
-                aclQry.bfs = 0;
+                aclQry.TaskId_0 = 0;
             }
             aclQry.Schedule = sche;
         }
@@ -744,10 +744,10 @@ public class ESQryRepo : cBORepo
                 ESAutoTask aTask = new ESAutoTask();
                 aTask.TaskType = CESEnum_AutoTaskType.Qry;
                 aTask.Id = x.TaskId;
-                aTask.Id_0 = x.bfs;
+                aTask.Id_0 = x.TaskId_0;
                 aTask.Name = x.Name;
                 aTask.Name_0 = x.Name_0;
-                // Task Id 0 means no task exists yet. bfs carries the task id as it was loaded
+                // Task Id 0 means no task exists yet. TaskId_0 carries the task id as it was loaded
                 // with the query.
                 aTask.ExistsInDB = (aTask.Id != 0);
                 aTask.Schedule = x.Schedule;
@@ -1728,11 +1728,11 @@ public class ESQryRepo : cBORepo
             // is on, a new task. The number is kept unless newNo is given, and it must still pass
             // the alternate key on QryNo.
             x.Id = 0;
-            x.hla = 0;
+            x.Id_0 = 0;
             x.ObjId = 0;
             x.ObjId_0 = 0;
             x.TaskId = 0;
-            x.bfs = 0;
+            x.TaskId_0 = 0;
             x.Name = newName;
             x.Name_0 = "";
             if (!string.IsNullOrEmpty(newNo))

@@ -5,7 +5,7 @@ using System.Xml;
 
 public class ESRtTables : BOList<ESRtTable>
 {
-    internal bool csa = false;
+    internal bool bWfProc = false;
     public bool bPrint = false;
     public bool bExport = false;
     public bool bExportList = false;

@@ -93,7 +93,7 @@ public class ESStdTree : StdBase
     /// </summary>
     public ESStdValSet ValSet { get { return m_valSet; } }
 
-    internal ESType_RuleRelation hmg { get { return m_rela; } }
+    internal ESType_RuleRelation Rela { get { return m_rela; } }
     #endregion
 
     #region 公共方法

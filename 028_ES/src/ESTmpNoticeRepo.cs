@@ -5,43 +5,43 @@ using CLDBCommon;
 public class ESTmpNoticeRepo : BOSet
 {
     /// <summary>
-    /// Each connect variant rejoins dav to this set's accessor afterwards. Writes made through dav
+    /// Each connect variant rejoins dataRefRepo to this set's accessor afterwards. Writes made through dataRefRepo
     /// then share this set's transaction.
     /// </summary>
     public new void Connect(CESTypeConnState st, string otherDB = "", string localDbKey = "")
     {
         base.Connect(st, otherDB, localDbKey);
-        dav.JoinTrans(m_oDba);
+        dataRefRepo.JoinTrans(m_oDba);
     }
 
     public new void Connect(CLDBCommon.IDBAccessor dba)
     {
         base.Connect(dba);
-        dav.JoinTrans(m_oDba);
+        dataRefRepo.JoinTrans(m_oDba);
     }
 
     public new void ConnectLocal(string key = "", string fileName = "")
     {
         base.ConnectLocal(key, fileName);
-        dav.JoinTrans(m_oDba);
+        dataRefRepo.JoinTrans(m_oDba);
     }
 
     public new void JoinTrans(CLDBCommon.IDBAccessor dba)
     {
         base.JoinTrans(dba);
-        dav.JoinTrans(m_oDba);
+        dataRefRepo.JoinTrans(m_oDba);
     }
 
     /// <summary>
-    /// Passes x itself to dav, not m_oDba.
+    /// Passes x itself to dataRefRepo, not m_oDba.
     /// </summary>
     public new void JoinTrans(BaseDBOperator x)
     {
         base.JoinTrans(x);
-        dav.JoinTrans(x);
+        dataRefRepo.JoinTrans(x);
     }
 
-    private ESDataRef dav = new ESDataRef();
+    private ESDataRef dataRefRepo = new ESDataRef();
 
     public ESTmpNoticeRepo()
     {
@@ -115,7 +115,7 @@ public class ESTmpNoticeRepo : BOSet
         x.AppId = MainTable.GetFldValue<int>("AppId", row);
         x.Expr = MainTable.GetFldValue<string>("Expr", row);
         // Keeps the loaded expression so Save can tell whether Expr was edited.
-        x.tep = x.Expr;
+        x.Expr_0 = x.Expr;
         x.Spec = MainTable.GetFldValue<string>("Spec", row);
         x.ExpHasSysDate = MainTable.GetFldValue<int>("ExpHasDate", row) == 0 ? false : true;
         x.HasEndTime = MainTable.GetFldValue<int>("HasEndTime", row) == 0 ? false : true;
@@ -229,9 +229,9 @@ public class ESTmpNoticeRepo : BOSet
         {
             ESType_RuleRelation ruleRelationRcCond = new ESType_RuleRelation();
             // The spec is regenerated only on insert or when Expr differs from the value loaded
-            // into tep. If nothing changed, the relation lists passed below come from a newly
+            // into Expr_0. If nothing changed, the relation lists passed below come from a newly
             // built ESType_RuleRelation.
-            bool bExprChged = bIsInsert || x.Expr != x.tep;
+            bool bExprChged = bIsInsert || x.Expr != x.Expr_0;
             if (bExprChged)
             {
                 _GenNExprSpec(ref x, ref ruleRelationRcCond, refIdMapOperator);
@@ -253,8 +253,8 @@ public class ESTmpNoticeRepo : BOSet
                 ThrowError(tbl.ErrInfo);
             // Runs inside the same transaction through the Connect and JoinTrans overrides, so the
             // reference data commits or rolls back with the template.
-            if (!dav.SetDataRef(Enum_DataRef_RefType.eRefInNoticeExp, x.RtId, ruleRelationRcCond.RelaRtts, ruleRelationRcCond.RelaRtfs, ruleRelationRcCond.RelaDataTables, ruleRelationRcCond.RelaDataFields, refIdMapOperator))
-                ThrowError(dav.ErrInfo);
+            if (!dataRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInNoticeExp, x.RtId, ruleRelationRcCond.RelaRtts, ruleRelationRcCond.RelaRtfs, ruleRelationRcCond.RelaDataTables, ruleRelationRcCond.RelaDataFields, refIdMapOperator))
+                ThrowError(dataRefRepo.ErrInfo);
             if (bExprChged)
             {
                 _GenNoticeAfterTmpChged(x);

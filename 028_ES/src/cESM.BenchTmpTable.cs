@@ -524,7 +524,7 @@ public partial class cESM : BaseDBOperator {
                 tabs.bExportList = userTmpAcl.exportList;
                 tabs.bInitData = userTmpAcl.initData;
                 tabs.bInitPic = userTmpAcl.initPic;
-                tabs.csa = userTmpAcl.wfProc;
+                tabs.bWfProc = userTmpAcl.wfProc;
                 tabs.bBatchUpd = userTmpAcl.batchUpd;
                 if (tId != 0)
                 {

@@ -1998,7 +1998,7 @@ public class cGetData : BOSet
             selfUpd = Pubfunc.getNodeAttr(node, "selfupd", 0);
             readScope = (CESEnum_TmpReadScope)Pubfunc.getNodeAttr(node, "readscope", 0);
             rowSql = string.Format(baseSql, canUpd, selfUpd, userId, canDel, canExport, canPrt,
-                Pubfunc.getNodeAttr(node, "lock", 0), Pubfunc.getNodeAttr(node, "unlock", 0), rtts.csa ? 1 : 0, rt.RtId);
+                Pubfunc.getNodeAttr(node, "lock", 0), Pubfunc.getNodeAttr(node, "unlock", 0), rtts.bWfProc ? 1 : 0, rt.RtId);
             if (readScope == CESEnum_TmpReadScope.byData)
             {
                 if (ruleAgent == null)

@@ -498,8 +498,8 @@ namespace ESCore3
                 }
                 // References are written inside the same transaction as the rows, so a failure
                 // here returns false before commit.
-                if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.hmg.RelaRtts, x.hmg.RelaRtfs, x.hmg.RelaDataTables,
-                    x.hmg.RelaDataFields, ""))
+                if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(), x.Rela.RelaRtts, x.Rela.RelaRtfs, x.Rela.RelaDataTables,
+                    x.Rela.RelaDataFields, ""))
                 {
                     SetErr(objectRefRepo.ErrInfo);
                     return false;
@@ -635,7 +635,7 @@ namespace ESCore3
                     }
                 }
                 if (!objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInFillStd, x.Id.ToString(),
-                    x.hmg.RelaRtts, x.hmg.RelaRtfs, x.hmg.RelaDataTables, x.hmg.RelaDataFields, ""))
+                    x.Rela.RelaRtts, x.Rela.RelaRtfs, x.Rela.RelaDataTables, x.Rela.RelaDataFields, ""))
                 {
                     SetErr(objectRefRepo.ErrInfo);
                     return false;
@@ -735,8 +735,8 @@ namespace ESCore3
                         }
                         tree.BuildExpSpec(m_oConnState, rtId, filter, dtName, fldNames);
                         filterSpec = tree.ExpSpec;
-                        objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tree.Id.ToString(), tree.hmg.RelaRtts, tree.hmg.RelaRtfs,
-                                tree.hmg.RelaDataTables, tree.hmg.RelaDataFields, filterRtfId.ToString());
+                        objectRefRepo.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tree.Id.ToString(), tree.Rela.RelaRtts, tree.Rela.RelaRtfs,
+                                tree.Rela.RelaDataTables, tree.Rela.RelaDataFields, filterRtfId.ToString());
                     }
                     table.SetFldValue("FilterSpec", filterSpec, index: i);
                 }

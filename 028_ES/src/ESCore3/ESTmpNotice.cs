@@ -12,14 +12,14 @@ namespace ESCore3
         public string RtName = "";  //Template Name
         public string Expr = "";   //condition
         /// <summary>
-        /// Copies Expr into tep and sets ExistsInDB to true.
+        /// Copies Expr into Expr_0 and sets ExistsInDB to true.
         /// </summary>
         internal override void RefreshByDB_()
         {
-            tep=Expr;
+            Expr_0=Expr;
             ExistsInDB = true;
         }
-        internal string tep = "";
+        internal string Expr_0 = "";
         public string Spec = "";
         public int AppId;   //alert application Id
         public string Db = "";

@@ -10,7 +10,7 @@ namespace ESCore3
 
         public Boolean AutoRmd;
         public int TaskId;
-        internal int bfs;
+        internal int TaskId_0;
         public Boolean RmdByIm;
         public Boolean RmdByMail;
         public Boolean RmdBySm;
@@ -45,7 +45,7 @@ namespace ESCore3
         }
 
 
-        internal int hla
+        internal int Id_0
         {
             get
             {
@@ -131,9 +131,9 @@ namespace ESCore3
 
             base.RefreshByDB_();
 
-            this.hla = this.Id;
+            this.Id_0 = this.Id;
             this.Name_0 = this.Name;
-            this.bfs = this.TaskId;
+            this.TaskId_0 = this.TaskId;
         }
 
         /// <summary>

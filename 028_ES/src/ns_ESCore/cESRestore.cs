@@ -18,7 +18,7 @@ namespace ns_ESCore
 		/// <summary>
 	/// 定义ES系统应用数据库（标准库）
 	/// </summary>
-		private ESApplicationRepo erk = new ESApplicationRepo();
+		private ESApplicationRepo appRepo = new ESApplicationRepo();
 		#endregion
 
 		
@@ -32,9 +32,9 @@ namespace ns_ESCore
 		#endregion
 		public void Connect(CESTypeConnState st, string otherDb = "", string localDbKey = "")
 		{
-			// This set always works against ESSystem, while erk connects with no database name.
+			// This set always works against ESSystem, while appRepo connects with no database name.
 			base.Connect(st,"ESSystem","");
-			erk.Connect(st,"","");
+			appRepo.Connect(st,"","");
 		}
 		#region 重载基类业务对象集相关属性或方法.
 
@@ -173,11 +173,11 @@ namespace ns_ESCore
 		{
 			try
 			{
-				bool ret = erk.Restore(id,path);
-				// Any error reported by erk makes the result false, even when Restore itself
+				bool ret = appRepo.Restore(id,path);
+				// Any error reported by appRepo makes the result false, even when Restore itself
 				// returned true.
-				if(this.erk.ErrNumber != 0)
-					this.ThrowError(this.erk.ErrInfo);
+				if(this.appRepo.ErrNumber != 0)
+					this.ThrowError(this.appRepo.ErrInfo);
 				return ret;			
 			}
 			catch(Exception e)
@@ -195,11 +195,11 @@ namespace ns_ESCore
 		public bool RestoreSystemDB(string path)
 		{
 			
-				// There is no catch here, so errors from erk reach the caller as exceptions
+				// There is no catch here, so errors from appRepo reach the caller as exceptions
 				// instead of a false result.
-				bool ret = this.erk.RestoreSystemDB(path);
-				if(this.erk.ErrNumber != 0)
-					this.ThrowError(this.erk.ErrInfo);
+				bool ret = this.appRepo.RestoreSystemDB(path);
+				if(this.appRepo.ErrNumber != 0)
+					this.ThrowError(this.appRepo.ErrInfo);
 				return ret;				
 		}
 
@@ -222,7 +222,7 @@ namespace ns_ESCore
 				// With no resolver, the file cannot pull in external DTDs or entities while
 				// loading.
 				xmlDoc.XmlResolver = null;
-				string appdb =this.erk.GetDBNameByAppId(appId);
+				string appdb =this.appRepo.GetDBNameByAppId(appId);
 				// An unknown application id returns false without setting an error.
 				if(System.String.IsNullOrEmpty(appdb))
 					return false;
@@ -300,7 +300,7 @@ namespace ns_ESCore
 				this.ClearValuesAndFilter();
 				this.BeginTrans(ref beTransed);
 				
-                string appdb =this.erk.GetDBNameByAppId(appId);
+                string appdb =this.appRepo.GetDBNameByAppId(appId);
 				if(System.String.IsNullOrEmpty(appdb))
 					return false;
 
@@ -429,7 +429,7 @@ namespace ns_ESCore
 					}
 					else
 					{
-						string db = this.erk.GetDBNameByAppId(appId);
+						string db = this.appRepo.GetDBNameByAppId(appId);
 						if(System.String.IsNullOrEmpty(db))
 							return false;
 
@@ -506,7 +506,7 @@ namespace ns_ESCore
                 this.BeginTrans(ref beTransed);
 				this.ClearValuesAndFilter();
 				
-				string appdb =this.erk.GetDBNameByAppId(appId);
+				string appdb =this.appRepo.GetDBNameByAppId(appId);
 				if(System.String.IsNullOrEmpty(appdb))
 					return false;
 

@@ -114,12 +114,12 @@ namespace ESBasic.ObjectManagement.ESCBO
         }
 
 
-        internal List<CESType_IdRec> djj = new List<CESType_IdRec>();
+        internal List<CESType_IdRec> idRecs = new List<CESType_IdRec>();
 
         public List<CESType_IdRec> IdRecs
         {
-            get { return djj; }
-            internal set { djj = value; }
+            get { return idRecs; }
+            internal set { idRecs = value; }
         }
 
 

@@ -934,8 +934,8 @@ namespace ES.Data.ESDesigner.ESRepo
 
                     tr.BuildExpSpec(this.m_oConnState, rtId, foundStd.StdFilter);
                     foundStd.StdFilterSpec = tr.ExpSpec;
-                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tr.Id.ToString(), tr.hmg.RelaRtts, tr.hmg.RelaRtfs,
-                        tr.hmg.RelaDataTables, tr.hmg.RelaDataFields, rtfId.ToString()))
+                    if (!this.m_refExpOper.SetDataRef(Enum_DataRef_RefType.eRefInStdFilter, tr.Id.ToString(), tr.Rela.RelaRtts, tr.Rela.RelaRtfs,
+                        tr.Rela.RelaDataTables, tr.Rela.RelaDataFields, rtfId.ToString()))
                     {
                         this.ThrowError(this.m_refExpOper.ErrInfo);
                     }
