@@ -94,7 +94,7 @@ public class CESError
         sb.Append("(");
         sb.Append(errNumber.ToString());
         sb.Append(")");
-        return (string)sb.ToString();
+        return sb.ToString();
     }
 
     /// <summary>

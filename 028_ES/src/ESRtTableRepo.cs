@@ -235,10 +235,10 @@ public class ESRtTableRepo : BOSet
 			return null;
 		}
 		BOTable tbNew = new BOTable();
-		tbNew.SetTableName((string)MainTable.GetFldText("DtName"),"",(string)MainTable.GetFldText("Alias"));
+		tbNew.SetTableName(MainTable.GetFldText("DtName"),"",MainTable.GetFldText("Alias"));
 		for (int i = 0; i <= filterTb.RecordNum - 1; i++)
 		{
-			tbNew.AddField(filterTb.GetFldText("FldName", i), DBHelper.BaseType2DataType((CESEnum_BaseType)filterTb.GetFldValue<int>("BaseType", i, false), filterTb.GetFldValue<int>("L", i, false), filterTb.GetFldValue<int>("D", i, false)), filterTb.GetFldText("FldAlias", i), "", filterTb.GetFldValue<int>("L", i, false), ((int)filterTb.GetFldValue<int> ("IfPk", i, false) == 1));
+			tbNew.AddField(filterTb.GetFldText("FldName", i), DBHelper.BaseType2DataType((CESEnum_BaseType)filterTb.GetFldValue<int>("BaseType", i, false), filterTb.GetFldValue<int>("L", i, false), filterTb.GetFldValue<int>("D", i, false)), filterTb.GetFldText("FldAlias", i), "", filterTb.GetFldValue<int>("L", i, false), (filterTb.GetFldValue<int> ("IfPk", i, false) == 1));
 		}
 		tbNew.Connect(m_oConnState);
 		return tbNew;
@@ -315,8 +315,8 @@ public class ESRtTableRepo : BOSet
 					collate = fldType == CLDBCommon.ESDataTypes.esChars?" collate database_default ":"";
 				}
 				numberTypeField = baseType != CESEnum_BaseType.esBaseTypeNum && baseType != CESEnum_BaseType.esBaseTypeDate;
-				tb.AddField(fldName, fldType, rtfTb.GetFldValue<string>("FldName", i, false), "", L, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, innerType, collate, false, (int)rtfTb.GetFldValue<int> ("IsIdentity", i, false) == 1, true, true, "", false, rtfTb.GetFldValue<int>("DataEncrypt", i, false) == 1);
-				tb0.AddField(fldName, fldType, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, (int)rtfTb.GetFldValue<int> ("IsIdentity", i, false) == 1, numberTypeField);
+				tb.AddField(fldName, fldType, rtfTb.GetFldValue<string>("FldName", i, false), "", L, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, innerType, collate, false, rtfTb.GetFldValue<int> ("IsIdentity", i, false) == 1, true, true, "", false, rtfTb.GetFldValue<int>("DataEncrypt", i, false) == 1);
+				tb0.AddField(fldName, fldType, "", "", 0, false, CESEnum_SysId.none, false, "", "", 0, false, true, "", 0, "", "", false, rtfTb.GetFldValue<int> ("IsIdentity", i, false) == 1, numberTypeField);
 			}
 			if (notIncludingRecordNo)
 			{

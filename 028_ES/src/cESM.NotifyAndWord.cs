@@ -56,11 +56,11 @@ public partial class cESM : BaseDBOperator
         {
             if (tt.get_fieldsInt("State") == 2)
             {
-                Pubfunc.f_appItemToList((string)tt.get_fieldsText("wiId"), ref doneWis);
+                Pubfunc.f_appItemToList(tt.get_fieldsText("wiId"), ref doneWis);
             }
             else if (tt.get_fieldsInt("State") == 0 || tt.get_fieldsInt("State") == 1)
             {
-                Pubfunc.f_appItemToList((string)tt.get_fieldsText("wiId"), ref delWis);
+                Pubfunc.f_appItemToList(tt.get_fieldsText("wiId"), ref delWis);
             }
 
             tt.MoveNext();
@@ -569,7 +569,7 @@ public partial class cESM : BaseDBOperator
                 string phone = rcNotify.get_fieldsText("MobilePhone");
                 string mail1 = rcNotify.get_fieldsText("Email");
                 int userId = rcNotify.get_fieldsInt("UserId");
-                string userName = (string)rcNotify.get_fieldsText("UserName");
+                string userName = rcNotify.get_fieldsText("UserName");
 
                 int noticeByMail = rcNotify.get_fieldsInt("NoticeByMail");
                 int noticeBySm = rcNotify.get_fieldsInt("NoticeBySm");

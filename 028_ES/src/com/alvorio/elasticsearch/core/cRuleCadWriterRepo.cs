@@ -69,7 +69,7 @@ namespace com.alvorio.elasticsearch.core
             maintb = this.SubTable("ES_CAXWriter");
             for (int i = 0; i < maintb.RecordNum; i++)
             {
-                if (o.RuleId != (string)maintb.GetFldValue<string>("RuleId", i, false))
+                if (o.RuleId != maintb.GetFldValue<string>("RuleId", i, false))
                 {
                     continue;
                 }
@@ -81,10 +81,10 @@ namespace com.alvorio.elasticsearch.core
                 o.JoinCond = maintb.GetFldValue<string>("joinCond", i, false);
                 o.InputVars = maintb.GetFldValue<string>("inputVars", i, false);
                 o.IsDistinct = (maintb.GetFldValue<int>("isDistinct", i, false)) != 0;
-                o.TopN = (int)(int)maintb.GetFldValue<int>("topN", i, false);
+                o.TopN = maintb.GetFldValue<int>("topN", i, false);
                 o.CaxDts = maintb.GetFldValue<string>("CaxDts", i, false);
                 o.CaxDtNames = maintb.GetFldValue<string>("CaxDtNames", i, false);
-                o.ClassId = (int)maintb.GetFldValue<int>("ClassId", i, false);
+                o.ClassId = maintb.GetFldValue<int>("ClassId", i, false);
             }
             _GetBO1_Fill(o);
 
@@ -110,9 +110,9 @@ namespace com.alvorio.elasticsearch.core
                 if (tb.GetFldValue<string>("ruleId", i, false) == rule.RuleId)
                 {
                     ss = new cRuleCadWriter_Fill();
-                    ss.RuleId = (string)tb.GetFldValue<string>("ruleId", i, false);
+                    ss.RuleId = tb.GetFldValue<string>("ruleId", i, false);
                     ss.FldId = tb.GetFldValue<string>("fldId", i, false);
-                    ss.FldType = (int)tb.GetFldValue<int>("FldType", i, false);
+                    ss.FldType = tb.GetFldValue<int>("FldType", i, false);
                     ss.Expr = tb.GetFldValue<string>("expr", i, false);
                     ss.Op = (Enum_RuleFillOp)tb.GetFldValue<int>("op", i, false);
                     ss.FldName = tb.GetFldValue<string>("fldName", i, false);
