@@ -167,7 +167,7 @@ public partial class cESM : BaseDBOperator {
             {
                 ht.SetFilterIn("RtfId", rtfIds, false, ',');
             }
-            ht.SetFilter("StdType", 3, "=", null, false);
+            ht.SetFilter("StdType", (int)CESEnum_StdType.stdDropdown, "=", null, false);
             if (!ht.GetList(false, "RtfId,BaseType,RttId,StdId,StdName,StdMia,SpecialBaseType,Locked", "", false, 0, false))
             {
                 ThrowError(ht.ErrInfo);
@@ -330,7 +330,7 @@ public partial class cESM : BaseDBOperator {
             BOTable bt = null;
             bt = localDB.GetLocalTable("", true);
             bt.SetFilter("RtId", rtId, "=", null, false);
-            bt.SetFilter("StdType", 12, "=", null, false);
+            bt.SetFilter("StdType", (int)CESEnum_StdType.stdFormControl, "=", null, false);
             if (!bt.GetList(false, "RtfId,StdId", "", false, 0, false))
             {
                 ThrowError(bt.ErrInfo);

@@ -871,7 +871,7 @@ using ESBasic;
             {
                 oBo.SetFilterIn("RtfId", fldsHasAuth, false, ',');
             }
-            oBo.SetFilter("StdType", 2);
+            oBo.SetFilter("StdType", (int)CESEnum_StdType.stdAutoId);
             oBo.SetFilter("AutoIdGen", 1);
             if (!oBo.GetList(false, "DtName,FldName,RtfId", "DtName,FldName"))
             {

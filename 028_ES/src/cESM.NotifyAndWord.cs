@@ -54,11 +54,11 @@ public partial class cESM : BaseDBOperator
         var tt = this.dba.ExecQuery(sql, ps);
         while (!tt.eof)
         {
-            if (tt.get_fieldsInt("State") == 2)
+            if (tt.get_fieldsInt("State") == (int)CESEnum_wiState.wiState_Com)
             {
                 Pubfunc.f_appItemToList(tt.get_fieldsText("wiId"), ref doneWis);
             }
-            else if (tt.get_fieldsInt("State") == 0 || tt.get_fieldsInt("State") == 1)
+            else if (tt.get_fieldsInt("State") == (int)CESEnum_wiState.wiState_Wait || tt.get_fieldsInt("State") == (int)CESEnum_wiState.wiState_Open)
             {
                 Pubfunc.f_appItemToList(tt.get_fieldsText("wiId"), ref delWis);
             }

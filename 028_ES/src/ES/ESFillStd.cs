@@ -230,7 +230,7 @@ namespace ES
                     // stdNotQry matches every standard whose StdType is not 6; it is not matched
                     // as a value of its own.
                     if (filter.stdType == CESEnum_StdType.stdNotQry)
-                        MainTable.SetFilter("StdType", 6, "<>");
+                        MainTable.SetFilter("StdType", (int)CESEnum_StdType.stdQry, "<>");
                     else
                         MainTable.SetFilter("StdType",(int)filter.stdType,filter.StdTypeIsExcludeFilter? "<>":"=");
                 }
