@@ -760,12 +760,12 @@ public class DBAgent
         {
             string str, c1, c2, c3, c4;
             c1 = " FNOTIFYID, FDB, FTODOWIS, FDONEWIS, FDELETEWIS";
-            c2 = W.W_TABLE;
+            c2 = FwTables.W_TABLE;
             // A null FSENDSTATE counts as Ready, so rows never attempted are included.
             c3 = string.Format("(FSENDSTATE IS NULL OR FSENDSTATE = {0})", (int)CESEnum_FWSendState.Ready);
             // The floor is 20 times the number of distinct apps: with 3 FDB values the subquery
             // gives 60, and only FNOTIFYID >= 60 is read.
-            c4 = "(select count(DISTINCT FDB) * 20 FCOUNT from " + W.W_TABLE + ")";
+            c4 = "(select count(DISTINCT FDB) * 20 FCOUNT from " + FwTables.W_TABLE + ")";
 
             str = string.Concat(new string[] { "select", c1, " from ", c2, " where ", c3, " and FNOTIFYID >= ", c4 });
 
@@ -774,7 +774,7 @@ public class DBAgent
                 // On Oracle, rows are ranked per FDB by FTODOWIS, FDELETEWIS, FSENDTIME and at
                 // most 20 per app are kept.
                 str = string.Concat(new string[] { "select", c1, " from ", c2, " where ", c3
-                    , " and FNOTIFYID IN (SELECT FNOTIFYID FROM (SELECT FNOTIFYID, ROW_NUMBER () OVER (PARTITION BY FDB ORDER BY FTODOWIS, FDELETEWIS, FSENDTIME) RN FROM " + W.W_TABLE + " WHERE FNOTIFYID >= "
+                    , " and FNOTIFYID IN (SELECT FNOTIFYID FROM (SELECT FNOTIFYID, ROW_NUMBER () OVER (PARTITION BY FDB ORDER BY FTODOWIS, FDELETEWIS, FSENDTIME) RN FROM " + FwTables.W_TABLE + " WHERE FNOTIFYID >= "
                     , c4, ") WHERE RN <= 20)" });
             }
 
@@ -888,7 +888,7 @@ public class DBAgent
                     para3.SetInt(0, "FNOTIFYID", fw.NotifyId);
 
                     // 推送未成功：更新推送状态
-                    m_oDba.UpdateTable(W.W_TABLE, para2, para3);
+                    m_oDba.UpdateTable(FwTables.W_TABLE, para2, para3);
                 }
             }
 
@@ -900,10 +900,10 @@ public class DBAgent
             if (para1.count > 0)
             {
                 // 删除通知提醒
-                m_oDba.DeleteTable(W.NW_TABLE, para4);
+                m_oDba.DeleteTable(FwTables.NW_TABLE, para4);
                 m_oDba.CommitTrans();
 
-                m_oDba.InsertTable(W.W_TABLE + "BAK", para1);
+                m_oDba.InsertTable(FwTables.W_TABLE + "BAK", para1);
                 m_oDba.CommitTrans();
             }
         }
@@ -930,11 +930,11 @@ public class DBAgent
             {
                 msg = new FW();
                 // No default is passed for these two fields, unlike the text fields below.
-                msg.NotifyId = rs.get_fieldsInt(W.C_NOTIFY_ID);
-                msg.DB = rs.get_fieldsText(W.C_DB);
-                msg.TodoWis = rs.get_fieldsText(W.C_TODO_WIS, "");
-                msg.DoneWis = rs.get_fieldsText(W.C_DONE_WIS, "");
-                msg.DeleteWis = rs.get_fieldsText(W.C_DELETE_WIS, "");
+                msg.NotifyId = rs.get_fieldsInt(FwTables.C_NOTIFY_ID);
+                msg.DB = rs.get_fieldsText(FwTables.C_DB);
+                msg.TodoWis = rs.get_fieldsText(FwTables.C_TODO_WIS, "");
+                msg.DoneWis = rs.get_fieldsText(FwTables.C_DONE_WIS, "");
+                msg.DeleteWis = rs.get_fieldsText(FwTables.C_DELETE_WIS, "");
             }
             else
             {

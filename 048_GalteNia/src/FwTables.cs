@@ -2,7 +2,7 @@
 /// The to-do forwarding tables of the IM agent's database: FW holds the work items waiting to be
 /// pushed, FWBAK those pushed.
 /// </summary>
-public static class W
+public static class FwTables
 {
     public const string W_TABLE = "FW";
     /// <summary>The rows pushed are deleted from the table they were read from.</summary>
