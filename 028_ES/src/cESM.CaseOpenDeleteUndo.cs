@@ -43,27 +43,27 @@ using CLDBCommon;
             rcIdRep.Connect(m_oConnState, "", "");
 
             string ft = "";
-            bool fu = false;
-            bool fv = false;
-            int fw = 0;
+            bool openedByOther = false;
+            bool locked = false;
+            int state = 0;
 
-            bool fx = false;
-            bool fy = false;
-            string fz = "";
-            string ga = "";
-            cRepCaseRepo grep;
-            grep = new cRepCaseRepo();
-            grep.JoinTrans(this);
-            bool gc = false;
+            bool exists = false;
+            bool lockedDelete = false;
+            string openByName = "";
+            string desc = "";
+            cRepCaseRepo caseRepo;
+            caseRepo = new cRepCaseRepo();
+            caseRepo.JoinTrans(this);
+            bool bTrans = false;
             this.ClearErr();
             try
             {
-                this.BeginTrans(ref gc);
+                this.BeginTrans(ref bTrans);
 
-                cSaveResult gg;
-                gg = new cSaveResult();
+                cSaveResult saveRes;
+                saveRes = new cSaveResult();
                 string[] id = rcIds.Split(',');
-                string gj = "";
+                string rcId = "";
 
                 // Lock triggers are registered on a separate accessor and committed before any
                 // record is deleted, so a later failure in the delete loop does not take them
@@ -77,78 +77,78 @@ using CLDBCommon;
 
                 for (int i = 0; i < id.Length; i++)
                 {
-                    gj = id[i];
+                    rcId = id[i];
                         if (tmp.IfLockByExp)
                         {
                             // This loop does not consult DelRcIds, so every listed id gets its
                             // triggers.
-                            tmpRepo.AddTrigger_DependDate(rtId, tmp.LockExpSpec, tmp.LockExpDependDate, 0, 8, gj, "");
+                            tmpRepo.AddTrigger_DependDate(rtId, tmp.LockExpSpec, tmp.LockExpDependDate, 0, 8, rcId, "");
                         }
                         if (tmp.IfLockDeleteByExp)
                         {
-                            tmpRepo.AddTrigger_DependDate(rtId, tmp.LockDeleteExpSpec, tmp.LockDeleteExpDependDate, 1, 8, gj, "");
+                            tmpRepo.AddTrigger_DependDate(rtId, tmp.LockDeleteExpSpec, tmp.LockDeleteExpDependDate, 1, 8, rcId, "");
                         }
                 }
                 if (!dbaTmp.CommitTrans()) ThrowError(dbaTmp.errDescription);
 
                 for (int i = 0; i < id.Length; i++)
                 {
-                    gj = id[i];
+                    rcId = id[i];
                     // Ids already in DelRcIds are skipped, whether they repeat within this list or
                     // were deleted earlier through this object. The id is appended before any
                     // delete work, so a repeat later in the list is skipped too.
-                    if (Pubfunc.f_itemExists(gj, this.delState.DelRcIds, ","))
+                    if (Pubfunc.f_itemExists(rcId, this.delState.DelRcIds, ","))
                     {
                         continue;
                     }
-                    grep.CheckState(gj, ref ft, ref ft, ref fu, ref fz, ref ga, ref fx, ref fv, ref fy, ref fw);
-                    // Unless ignoreLock is set, fx false or fy true stops the whole batch with
-                    // 53109. fu raises 24302 even when ignoreLock is set.
-                    if (!fx || fy)
+                    caseRepo.CheckState(rcId, ref ft, ref ft, ref openedByOther, ref openByName, ref desc, ref exists, ref locked, ref lockedDelete, ref state);
+                    // Unless ignoreLock is set, exists false or lockedDelete true stops the whole batch with
+                    // 53109. openedByOther raises 24302 even when ignoreLock is set.
+                    if (!exists || lockedDelete)
                     {
                         if (!ignoreLock)
                         {
                             ThrowError(53109);
                         }
                     }
-                    if (fu)
+                    if (openedByOther)
                     {
-                        ThrowError(24302, fz);
+                        ThrowError(24302, openByName);
                     }
-                    Pubfunc.f_appItemToList(gj, ref this.delState.DelRcIds, ",", false);
+                    Pubfunc.f_appItemToList(rcId, ref this.delState.DelRcIds, ",", false);
                     string trace6 = "";
                     Enum_DataIn trace7 = Enum_DataIn.eDataInServerDB;
                     // The last argument is false only for the first id in the list.
-                    ExecRules(ref gg, cls, rtId, gj, ref ft, trace6, this.curOperator.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
+                    ExecRules(ref saveRes, cls, rtId, rcId, ref ft, trace6, this.curOperator.UserId, 0, "", false, !inTrans, trace7, "", i > 0);
                     // ReSaveRcIds from each record are merged into the caller's result across the
                     // whole batch.
-                    Pubfunc.f_appItemToList(gg.ReSaveRcIds, ref result.ReSaveRcIds, ",", false);
+                    Pubfunc.f_appItemToList(saveRes.ReSaveRcIds, ref result.ReSaveRcIds, ",", false);
                     //删除可计算表达式引用
-                    CreateCalFld(rtId, gj, 0, false, null, true);
-                    grep.setDel(gj);
+                    CreateCalFld(rtId, rcId, 0, false, null, true);
+                    caseRepo.setDel(rcId);
 
                     // Rows are removed only from tables marked as created.
                     foreach (ESRtTable rt in rts)
                     {
                         if (rt.Created)
                         {
-                            esrep.CleanCaseData(rt, m_oDba, gj, false);
+                            esrep.CleanCaseData(rt, m_oDba, rcId, false);
                         }
                     }
 
                     // A failure to release the record id aborts the whole batch.
-                    if (!rcIdRep.FreeUsed_(m_oDba, gj, ""))
+                    if (!rcIdRep.FreeUsed_(m_oDba, rcId, ""))
                     {
                         ThrowError(rcIdRep.ErrInfo);
                     }
 
                     if (string.IsNullOrEmpty(ruleName ))
-                        DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + ga, rtId, gj, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）
+                        DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + desc, rtId, rcId, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）
                     else
-                        DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134) + string.Format("({0})", ResourceExternal.ErrMsg(53142, ruleName)), ResourceExternal.Name(53134) + ": " + ga, rtId, gj, "", CESEnum_LogType.UserOperation);
+                        DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134) + string.Format("({0})", ResourceExternal.ErrMsg(53142, ruleName)), ResourceExternal.Name(53134) + ": " + desc, rtId, rcId, "", CESEnum_LogType.UserOperation);
 
 
-                    this.InsertSyncQueue(CESEnum_SyncQueueOp.Del, st.db, rtId, gj, "", "", "", false, 0, "");
+                    this.InsertSyncQueue(CESEnum_SyncQueueOp.Del, st.db, rtId, rcId, "", "", "", false, 0, "");
                 }
                 // Rule packaging and the casePicRepo batch are skipped when inTrans is set.
                 if (!inTrans)
@@ -157,30 +157,30 @@ using CLDBCommon;
 
                     casePicRepo.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
                 }
-                bool fh;
-                fh = this.CommitTrans(ref gc);
+                bool committed;
+                committed = this.CommitTrans(ref bTrans);
                 if (!inTrans)
                 {
                     // Queued case deletions are applied only after a successful commit; otherwise
                     // the finally block clears the batch.
-                    if (fh)
+                    if (committed)
                     {
                         casePicRepo.ApplyDelete();
                         casePicRepo.EndBatch();
                     }
                 }
 
-                return fh;
+                return committed;
             }
-            catch (Exception gi)
+            catch (Exception ex)
             {
                 // Any failure, including ThrowError, becomes a false return with error 53104.
-                this.SetErr( 53104, gi.Message);
+                this.SetErr( 53104, ex.Message);
                 return false;
             }
             finally
             {
-                this.EndTrans(gc);
+                this.EndTrans(bTrans);
                 if (!inTrans) casePicRepo.ClearBatch();
             }
 
@@ -204,71 +204,71 @@ using CLDBCommon;
             ESRtTableRepo esrep = new ESRtTableRepo();
 
             string ft = "";
-            bool fu = false;
-            bool fv = false;
-            int fw = 0;
-            string fz = "";
-            string ga = "";
-            cRepCaseRepo grep;
-            grep = new cRepCaseRepo();
-            grep.JoinTrans(this);
-            bool gc = false;
+            bool openedByOther = false;
+            bool locked = false;
+            int state = 0;
+            string openByName = "";
+            string desc = "";
+            cRepCaseRepo caseRepo;
+            caseRepo = new cRepCaseRepo();
+            caseRepo.JoinTrans(this);
+            bool bTrans = false;
             this.ClearErr();
             try
             {
-                this.BeginTrans(ref gc);
+                this.BeginTrans(ref bTrans);
 
                 new cSaveResult();
                 string[] id = rcIds.Split(',');
-                string gj = "";
+                string rcId = "";
                 for (int i = 0; i < id.Length; i++)
                 {
-                    gj = id[i];
-                    if (Pubfunc.f_itemExists(gj, this.delState.DelRcIds, ","))
+                    rcId = id[i];
+                    if (Pubfunc.f_itemExists(rcId, this.delState.DelRcIds, ","))
                     {
                         continue;
                     }
-                    // Only fu is acted on in this path. There is no lock check, rule cleanup, id
+                    // Only openedByOther is acted on in this path. There is no lock check, rule cleanup, id
                     // release or sync entry.
-                    grep.CheckState(gj, ref ft, ref ft, ref fu, ref fz, ref ga, ref fv, ref fv, ref fw);
-                    if (fu)
+                    caseRepo.CheckState(rcId, ref ft, ref ft, ref openedByOther, ref openByName, ref desc, ref locked, ref locked, ref state);
+                    if (openedByOther)
                     {
-                        ThrowError(24302, fz);
+                        ThrowError(24302, openByName);
                     }
-                    grep.setDel(gj);
+                    caseRepo.setDel(rcId);
                     foreach (ESRtTable rt in rts)
                     {
                         if (rt.Created)
                         {
-                            esrep.CleanCaseData(rt, m_oDba, gj, false);
+                            esrep.CleanCaseData(rt, m_oDba, rcId, false);
                         }
                     }
-                    DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + ga, rtId, gj, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）
+                    DBHelper.LogAction(this.m_oDba, this.m_oConnState, ResourceExternal.Name(53134), ResourceExternal.Name(53134) + ":" + desc, rtId, rcId, "", CESEnum_LogType.UserOperation);//记录删除病历的操作（@delete rec@:）
                     // The id is added after its rows are deleted but before the next id, so a
                     // duplicate in the list is deleted once.
-                    Pubfunc.f_appItemToList(gj, ref this.delState.DelRcIds, ",", false);
+                    Pubfunc.f_appItemToList(rcId, ref this.delState.DelRcIds, ",", false);
                 }
                 if (!inTrans) casePicRepo.AddDelCases(rcIds, false, "", CESEnum_PicOrLink.none);
-                bool fh;
-                fh = this.CommitTrans(ref gc);
+                bool committed;
+                committed = this.CommitTrans(ref bTrans);
                 if (!inTrans)
                 {
-                    if (fh)
+                    if (committed)
                     {
                         casePicRepo.ApplyDelete();
                         casePicRepo.EndBatch();
                     }
                 }
-                return fh;
+                return committed;
             }
-            catch (Exception gi)
+            catch (Exception ex)
             {
-                this.SetErr( 53104, gi.Message);
+                this.SetErr( 53104, ex.Message);
                 return false;
             }
             finally
             {
-                this.EndTrans(gc);
+                this.EndTrans(bTrans);
                 if (!inTrans) casePicRepo.ClearBatch();
             }
 
