@@ -770,22 +770,22 @@ using CLDBCommon;
             // it is closed on every exit after this line.
             perfCounterId = PerFormance.Count(ref this.m_oConnState, this.m_oConnState.db, "", this.curOperator.UserId);
 
-            bool ked = !string.IsNullOrEmpty(wiId);
+            bool hasWi = !string.IsNullOrEmpty(wiId);
             cRepCaseRepo rep = new cRepCaseRepo();
             rep.JoinTrans(this);
-            cRepCase rch = null;
+            cRepCase repCase = null;
             cWorkItemRepo wiRep = null;
             cWorkItem wi = null;
-            rep.CheckState(rcId, ref rch);
-            result.rtId = rch.RtId;
-            result.locked = rch.Locked;
+            rep.CheckState(rcId, ref repCase);
+            result.rtId = repCase.RtId;
+            result.locked = repCase.Locked;
             // A record bound to a work item can only be opened for editing through that work item.
             // Since readOnly is false here, the code is always 53112 + 1 = 53113.
-            if (!string.IsNullOrEmpty(rch.WiId) && !ked && !readOnly) ThrowError(53112 + (readOnly ? 0 : 1));
+            if (!string.IsNullOrEmpty(repCase.WiId) && !hasWi && !readOnly) ThrowError(53112 + (readOnly ? 0 : 1));
 
             bool ked2= false, ked3=false;
             string kedTmp="";
-            if (ked)
+            if (hasWi)
             {
                 wiRep = new cWorkItemRepo();
                 wiRep.JoinTrans(this);
@@ -816,7 +816,7 @@ using CLDBCommon;
                 // tables.
                 if (ked2)
                 {
-                    ESRtTables rts = GetRtTables(rch.RtId);
+                    ESRtTables rts = GetRtTables(repCase.RtId);
                     kedTmp = "";
 
                     foreach (ESRtTable trg in rts)
@@ -863,23 +863,23 @@ using CLDBCommon;
                 // HasCaseAuth returns instead of the _wi query, and both are passed to
                 // cAuthDataForEdit below.
                 ked3 = true;
-                if (!am.CheckOpenAuth(ref kedTmp, rch.RtId, rcId, this.curOperator.UserId, readOnly, null))
+                if (!am.CheckOpenAuth(ref kedTmp, repCase.RtId, rcId, this.curOperator.UserId, readOnly, null))
                     ThrowError(53112 + (readOnly ? 0 : 1));
             }
 
             // Another user's edit session blocks an edit open unless the work item is a read-only
             // task, or document sharing is enabled and the record's OpenMode is not 1.
-            if (!readOnly && rch.Opened == true && rch.OpenById != this.curOperator.UserId)
+            if (!readOnly && repCase.Opened == true && repCase.OpenById != this.curOperator.UserId)
             {
-                if (!ked || !wi.IfReadOnly)
+                if (!hasWi || !wi.IfReadOnly)
                    {
-                       if (!enableShareDoc || (enableShareDoc && rch.OpenMode == 1))
+                       if (!enableShareDoc || (enableShareDoc && repCase.OpenMode == 1))
                        {
-                           ThrowError(53108, rch.OpenByName);
+                           ThrowError(53108, repCase.OpenByName);
                        }
                     }
             }
-            bool fa = false;
+            bool bTrans = false;
             try
             {
                 if (!readOnly)
@@ -887,54 +887,54 @@ using CLDBCommon;
                     // The open mark is taken only when sharing is on, nobody holds the record, or
                     // the open goes through a work item. A failure returns before the transaction
                     // starts.
-                    if (enableShareDoc || rch.Opened == false || (rch.Opened == true && ked == true))
+                    if (enableShareDoc || repCase.Opened == false || (repCase.Opened == true && hasWi == true))
                     {
-                        if (!CheckOutOne(ref result.openTime, rcId, enableShareDoc, wiId, rch.RtId, false)) { return false; }
+                        if (!CheckOutOne(ref result.openTime, rcId, enableShareDoc, wiId, repCase.RtId, false)) { return false; }
                     }
                 }
-                this.BeginTrans(ref fa);
-                string kh = rch.RtId;
+                this.BeginTrans(ref bTrans);
+                string rtId = repCase.RtId;
                 // The random name keys the working directory and is returned as result.kk.
-                string ki = Pubfunc.GetRndName();
-                result.kk = ki;
-                string fb = DBHelper.GetKKWkDir(this.m_oConnState, ki);
-                string kp = "";
-                string kt = "";
-                string ky = "";
+                string kk = Pubfunc.GetRndName();
+                result.kk = kk;
+                string wkDir = DBHelper.GetKKWkDir(this.m_oConnState, kk);
+                string tempDir = "";
+                string wpsExtName = "";
+                string wpsFullName = "";
                 cTmpRepo rep2 = new cTmpRepo();
                 rep2.Connect(this.m_oConnState, "");
-                rep2.PrepareLocalTemplate(localDB, kh, ref kp, ref ky, ref kt, this.xlFileFormat, false);
+                rep2.PrepareLocalTemplate(localDB, rtId, ref tempDir, ref wpsFullName, ref wpsExtName, this.xlFileFormat, false);
                 localDB.Close();
                 // An edit open loads edit authorization and locked fields; a read-only open loads
                 // all authorization data.
                 if (!readOnly)
                 {
-                    InitLockAndHiddenInf(kh, this.curOperator.UserId, result.wftId,true);
-                    result.lockFlds = GetLockedFlds(kh, this.lockAndHiddenInf.FldsHasAuth);
+                    InitLockAndHiddenInf(rtId, this.curOperator.UserId, result.wftId,true);
+                    result.lockFlds = GetLockedFlds(rtId, this.lockAndHiddenInf.FldsHasAuth);
                 }
                 else
                 {
-                    this.lockAndHiddenInf.RtId = kh;
-                    this.lockAndHiddenInf.FldsBase64 = GetFldsBase64(kh, "*");
+                    this.lockAndHiddenInf.RtId = rtId;
+                    this.lockAndHiddenInf.FldsBase64 = GetFldsBase64(rtId, "*");
                     this.SaveLockAndHiddenInf();
                 }
-                result.hideFlds = GetHiddenFlds(kh, this.curOperator.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
+                result.hideFlds = GetHiddenFlds(rtId, this.curOperator.UserId, result.wftId, onlyShowCompletedFlds, wiId, result.taskReadOnly, ked3, kedTmp);//根据工作项隐藏|锁定栏位
                 if (DBHelper.NeedDownLoadXlsFile(m_oConnState))
                 {
-                    string jfilename = ki + "." + kt;
-                    string jfilepath = fb + Path.DirectorySeparatorChar + jfilename;
+                    string jfilename = kk + "." + wpsExtName;
+                    string jfilepath = wkDir + Path.DirectorySeparatorChar + jfilename;
                     // The stored file may come back under another name through jfilename, so the
                     // path is rebuilt. Without a stored file, the template from getModel is copied
                     // in its place.
-                    if(GetSavedCaseFile(kh, rcId, ref jfilename, fb))
+                    if(GetSavedCaseFile(rtId, rcId, ref jfilename, wkDir))
                     {
-                        jfilepath = fb + Path.DirectorySeparatorChar + jfilename;
+                        jfilepath = wkDir + Path.DirectorySeparatorChar + jfilename;
                         result.withFile = true;
                     }
                     else
                     {
                        result.withFile = false;
-                       File.Copy(kp, jfilepath);
+                       File.Copy(tempDir, jfilepath);
                    }
 
                     result.fileName = jfilepath;
@@ -942,11 +942,11 @@ using CLDBCommon;
 
                 // The work item id is recorded for the download only when temp-saved data was
                 // found.
-                LoadCaseTables(ki, kh, rcId, ked2 ? wiId : "", false, false);
+                LoadCaseTables(kk, rtId, rcId, ked2 ? wiId : "", false, false);
 
                 if (!readOnly && !string.IsNullOrEmpty(lockAndHiddenInf.FldsHasAuth))
                 {
-                    FillAutoValuesAndDicts(kh, ki, this.curOperator.UserId,lockAndHiddenInf.FldsHasAuth , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
+                    FillAutoValuesAndDicts(rtId, kk, this.curOperator.UserId,lockAndHiddenInf.FldsHasAuth , m_oConnState.loginInfo.sesId, rcId, ref result.changedFlds, wiId);
                 }
                 FillFormControls(result.rtId, result.kk);
 
@@ -954,29 +954,29 @@ using CLDBCommon;
                 // set. The link copy never passes forExport.
                 try
                 {
-                    this.casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, ki, rcId, localPath,"",getFile,result.withFile,false, forExport);
-                    this.casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, ki, rcId, localPath, "", getFile, result.withFile, false, false);
+                    this.casePicRepo.Db2Local_(CESEnum_PicOrLink.ePic, kk, rcId, localPath,"",getFile,result.withFile,false, forExport);
+                    this.casePicRepo.Db2Local_(CESEnum_PicOrLink.eLink, kk, rcId, localPath, "", getFile, result.withFile, false, false);
                 }
-                catch (Exception o)
+                catch (Exception nfsEx)
                 {
                     result.nfsErr = true;
                     if (!IgnoreNfsErr)
                     {
-                        this.ThrowError(o.Message);
+                        this.ThrowError(nfsEx.Message);
                     }
                 }
 
                 if (this.m_oConnState.loginInfo.appNo == 2 && this.m_oConnState.loginInfo.loginType == CESEnum_LoginType.logESWeb)
                 {
-                    rep2.MoveTmpPics(kh);
+                    rep2.MoveTmpPics(rtId);
                 }
-                rep.setNotReadPass(ki, rcId);
+                rep.setNotReadPass(kk, rcId);
 
                 // localDba is committed on its own, before the work item update and the log entry that
                 // follow in the main transaction.
                 if (!localDba.CommitTrans()) { this.ThrowError(localDba.errDescription); }
 
-                 if (ked) {
+                 if (hasWi) {
                     wiRep.JoinTrans(this);
                     if (!wiRep.setWiOpened(wiId, this.curOperator.UserId))
                     {                        
@@ -984,24 +984,24 @@ using CLDBCommon;
                     }
                 }
 
-                string ah = "";
-                string ao = "";
-                ah = GetErrMsg( 53125);//'打开了病历（'
-                ao = ah + ", " + rch.Desc + "," + (readOnly ? GetErrMsg( 53152) : GetErrMsg( 53153));//'只读&编辑方式）'
+                string logName = "";
+                string logText = "";
+                logName = GetErrMsg( 53125);//'打开了病历（'
+                logText = logName + ", " + repCase.Desc + "," + (readOnly ? GetErrMsg( 53152) : GetErrMsg( 53153));//'只读&编辑方式）'
                 
-                DBHelper.LogAction(this.m_oDba, this.m_oConnState, ah, ao, kh, rcId, wiId, CESEnum_LogType.UserOperation);
-                bool @do;
-                @do = this.CommitTrans(ref fa);
-                return @do;
+                DBHelper.LogAction(this.m_oDba, this.m_oConnState, logName, logText, rtId, rcId, wiId, CESEnum_LogType.UserOperation);
+                bool committed;
+                committed = this.CommitTrans(ref bTrans);
+                return committed;
             }
-            catch (Exception kr)
+            catch (Exception ex)
             {
-                SetErr( "Error in cESM.CaseOpen: " + kr.Message, CESEnum_ErrType.Customed, "");
+                SetErr( "Error in cESM.CaseOpen: " + ex.Message, CESEnum_ErrType.Customed, "");
                 return false;
             }
             finally  
             {
-                this.EndTrans(fa);
+                this.EndTrans(bTrans);
                 PerFormance.Count(ref m_oConnState, this.m_oConnState.db, perfCounterId, "", result.rtId);
             }
         }
