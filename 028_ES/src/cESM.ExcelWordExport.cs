@@ -49,35 +49,35 @@ using CLDBCommon;
             }
             curRtTables = GetRtTables(destRtId);
 
-            cRuleNewCase krr;
+            cRuleNewCase newCaseRule;
             // Rule definitions are cached in newCaseRuleCache per rule id, so repeated calls for one rule read
             // the repository once.
             if (newCaseRuleCache.ContainsKey(r.RuleId))
             {
-                krr = newCaseRuleCache[r.RuleId];
+                newCaseRule = newCaseRuleCache[r.RuleId];
             }
             else
             {
-                cRuleNewCaseRepo kk = new cRuleNewCaseRepo();
-                kk.Connect(m_oDba);
-                krr = kk.GetOne(r.RuleId, false);
-                newCaseRuleCache.Add(r.RuleId, krr);
+                cRuleNewCaseRepo ruleRepo = new cRuleNewCaseRepo();
+                ruleRepo.Connect(m_oDba);
+                newCaseRule = ruleRepo.GetOne(r.RuleId, false);
+                newCaseRuleCache.Add(r.RuleId, newCaseRule);
             }
 
-            Dictionary<string, CaseGroup> kBfs = new Dictionary<string, CaseGroup>();
-            GroupNewCaseRows(krr, ruleId, connCacheId, ref kBfs, recSrc);
+            Dictionary<string, CaseGroup> groups = new Dictionary<string, CaseGroup>();
+            GroupNewCaseRows(newCaseRule, ruleId, connCacheId, ref groups, recSrc);
 
             // No groups means nothing to save; returning here reserves no ids.
-            if (kBfs.Count == 0)
+            if (groups.Count == 0)
             {
                 return;
             }
 
-            CaseGroup kaAll = null;
+            CaseGroup curGroup = null;
 
             // One id is reserved per group in a single call; the split array is indexed in the
-            // same order as kBfs.Keys, so the loop below pairs the i-th key with the i-th id.
-            String wiIds = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdRcId, kBfs.Count);
+            // same order as groups.Keys, so the loop below pairs the i-th key with the i-th id.
+            String wiIds = DBHelper.GetSysId_s(m_oDba, CESEnum_SysId.SysIdRcId, groups.Count);
             string[] sWiIds = wiIds.Split(',');
             int ix = -1;
             Dictionary<String, String> keys = new Dictionary<string, string>();
@@ -88,19 +88,19 @@ using CLDBCommon;
             // Each group gets its reserved id in RcId, and keys maps that id back to the group key.
             // UserId is replaced by the resolved operator's user id, and the first group's user
             // becomes the session user passed to afterWorkflowStart.
-            foreach (string kk1 in kBfs.Keys)
+            foreach (string kk1 in groups.Keys)
             {
                 ix += 1;
-                kaAll = kBfs[kk1];
-                kaAll.RcId = sWiIds[ix];
+                curGroup = groups[kk1];
+                curGroup.RcId = sWiIds[ix];
 
                 keys.Add(sWiIds[ix], kk1);
 
                 oper = new CESType_RcOperator();
-                oper.RcId = kaAll.RcId;
-                oper.opUser = GetOperator(kaAll.UserId);
+                oper.RcId = curGroup.RcId;
+                oper.opUser = GetOperator(curGroup.UserId);
                 opers.Add(oper);
-                kaAll.UserId = oper.opUser.UserId;
+                curGroup.UserId = oper.opUser.UserId;
                 if (sessionUserId == 0)
                 {
                     sessionUserId = oper.opUser.UserId;
@@ -140,7 +140,7 @@ using CLDBCommon;
                     bb.Connect(localDba);
                     workflowSenderCache.Add(destRtId, bb.HasWorkflowSender(destRtId));
                 }
-                autoCommit = (workflowSenderCache[destRtId] ? true : !krr.AutoCommit);
+                autoCommit = (workflowSenderCache[destRtId] ? true : !newCaseRule.AutoCommit);
 
                 // newWiIds and workerNames come back as comma lists positionally aligned with
                 // wiIds; the loop below depends on that alignment, e.g. the third reserved id
@@ -153,9 +153,9 @@ using CLDBCommon;
                 for (int i2 = 0; i2 < sWiIds.Length; i2++)
                 {
                     grpKey = keys[sWiIds[i2]];
-                    kaAll = kBfs[grpKey];
-                    kaAll.WiId = riIds_c[i2];
-                    kaAll.WorkerName = rNameS_c[i2];
+                    curGroup = groups[grpKey];
+                    curGroup.WiId = riIds_c[i2];
+                    curGroup.WorkerName = rNameS_c[i2];
                 }
             }
 
@@ -169,7 +169,7 @@ using CLDBCommon;
             // Only picture and link target fields are collected here, as "F<fieldId>" lists per
             // table id; they are written in a second pass after the records are saved, because
             // their values need the saved record ids.
-            foreach (CESType_URuleFillRt kv1 in krr.FillManner)
+            foreach (CESType_URuleFillRt kv1 in newCaseRule.FillManner)
             {
                 fld = curRtTables.FindFld(kv1.RtfIdDest);
                 if (fld.BaseType == CESEnum_BaseType.esBaseTypePic || fld.BaseType == CESEnum_BaseType.esBaseTypeLink)
@@ -211,17 +211,17 @@ using CLDBCommon;
             cSaveResult saveRes = new cSaveResult();
             IESRecordset rs = null;
             BOTable rtBo = null;
-            foreach (CaseGroup rd in kBfs.Values)
+            foreach (CaseGroup rd in groups.Values)
             {
                 rcId = rd.RcId;
                 wiId = rd.WiId;
                 workerName = rd.WorkerName;
                 grpKey = rd.grpKey;
-                // kaAll still holds the last group from the loops above, so every group uses that
+                // curGroup still holds the last group from the loops above, so every group uses that
                 // group's UserId here, not its own.
                 if (hasLinkDefs)
                 {
-                    FillAutoIdsAndSysVars(destRtId, grpKey, kaAll.UserId, lockAndHiddenInf.FldsHasAuth, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
+                    FillAutoIdsAndSysVars(destRtId, grpKey, curGroup.UserId, lockAndHiddenInf.FldsHasAuth, m_oConnState.loginInfo.sesId, rcId, ref tmpStr, wiId, linkDefs);
                 }
                 // saveRes is reused across groups and must be cleared, or one group's ids would
                 // merge into the next.
@@ -231,11 +231,11 @@ using CLDBCommon;
                 Pubfunc.f_mergeSet(saveRes.ReSaveRcIds, ref b.ReSaveRcIds, ',');
                 // OpenIds entries have the form "rcId:wiId", e.g. "R12:W34"; wiId is empty when no
                 // workflow was started.
-                if (krr.IfQuickOpen)
+                if (newCaseRule.IfQuickOpen)
                 {
                     Pubfunc.f_appItemToList(string.Format("{0}:{1}", rcId, wiId), ref b.OpenIds, ",", false);
                 }
-                if (krr.ReSave)
+                if (newCaseRule.ReSave)
                 {
                     Pubfunc.f_appItemToList(rcId, ref b.ReSaveRcIds, ",", false);
                 }
@@ -270,7 +270,7 @@ using CLDBCommon;
             // picKeys lives across all groups, so each distinct picture value's key is computed
             // once per call; picLinks is rebuilt per group.
             Dictionary<string, string> picKeys = new Dictionary<string, string>();
-            foreach (CaseGroup bf1 in kBfs.Values)
+            foreach (CaseGroup bf1 in groups.Values)
             {
                 grpKey = bf1.grpKey;
                 rcId = bf1.RcId;
@@ -379,10 +379,10 @@ using CLDBCommon;
             LoadTempTable(ruleId, recMatchTmp);
             cRuleNewWordRepo wordRepo = new cRuleNewWordRepo();
             wordRepo.Connect(m_oDba);
-            cRuleNewWord krr = wordRepo.GetOne(r.RuleId, false);
+            cRuleNewWord newWordRule = wordRepo.GetOne(r.RuleId, false);
             ESRtTableRepo rts = new ESRtTableRepo();
             rts.Connect(st, "", "");
-            ESRtTables rtsAll = rts.GetAll(krr.RtIdDest, true, false, false, false);
+            ESRtTables rtsAll = rts.GetAll(newWordRule.RtIdDest, true, false, false, false);
             if (rtsAll == null)
             {
                 ThrowError(rts.ErrInfo);
@@ -390,7 +390,7 @@ using CLDBCommon;
             bool rtsIsAttach = false;
             // When PrepareTemplate returns false, nothing is written; when rtsIsAttach is set, each
             // destination table is first bound to localDba via ctr.
-            if (!localDB.PrepareTemplate(krr.RtIdDest, ref rtsIsAttach))
+            if (!localDB.PrepareTemplate(newWordRule.RtIdDest, ref rtsIsAttach))
             {
                 return;
             }
@@ -402,10 +402,10 @@ using CLDBCommon;
                 }
             }
 
-            Dictionary<string, CaseGroup> kBfs = new Dictionary<string, CaseGroup>();
-            save2WordGetGroups(krr, ruleId, ref kBfs);
+            Dictionary<string, CaseGroup> groups = new Dictionary<string, CaseGroup>();
+            save2WordGetGroups(newWordRule, ruleId, ref groups);
             // No groups means no document; the picture directory is not cleared on this path.
-            if (kBfs.Count == 0)
+            if (groups.Count == 0)
             {
                 return;
             }
@@ -436,7 +436,7 @@ using CLDBCommon;
             string grpKey = "";
             string sql = "";
             int ret;
-            foreach (CaseGroup bf1 in kBfs.Values)
+            foreach (CaseGroup bf1 in groups.Values)
             {
                 grpKey = bf1.grpKey;
                 // For mail merge, tabData and fldData are shared across all groups and accumulate
@@ -560,7 +560,7 @@ using CLDBCommon;
                     }
                     // When running on the web, file names are always returned, even if quick open
                     // is off.
-                    if (krr.IfQuickOpen || DBHelper.ExecOnWeb())
+                    if (newWordRule.IfQuickOpen || DBHelper.ExecOnWeb())
                     {
                         Pubfunc.f_appItemToList(fileName, ref b.OpenWordFiles, ",", false);
                     }
@@ -582,7 +582,7 @@ using CLDBCommon;
                         throw new Exception(ResourceExternal.Name(53147));
                     }
                 }
-                if (krr.IfQuickOpen || DBHelper.ExecOnWeb())
+                if (newWordRule.IfQuickOpen || DBHelper.ExecOnWeb())
                 {
                     Pubfunc.f_appItemToList(fileName, ref b.OpenWordFiles, ",", false);
                 }
@@ -642,7 +642,7 @@ using CLDBCommon;
         }
 
         /// <summary>按填充字段把记录分组，并写入各目标表</summary>
-        private void save2WordGetGroups(cRuleNewWord krr, string ruleId, ref Dictionary<string, CaseGroup> kBfs)
+        private void save2WordGetGroups(cRuleNewWord newWordRule, string ruleId, ref Dictionary<string, CaseGroup> groups)
         {
             // Simple-style fields decide grouping: rows whose simple fields all match, with null
             // treated as empty, fall into one group. Other styles only add columns to insert.
@@ -651,7 +651,7 @@ using CLDBCommon;
             bool allSimple = true;
             string fldList;
             Dictionary<int, string> tabFlds = new Dictionary<int, string>();
-            foreach (CESType_URuleFillRt kv in krr.FillManner)
+            foreach (CESType_URuleFillRt kv in newWordRule.FillManner)
             {
                 fldName = "F" + kv.RtfIdDest;
                 if (kv.Style == CESEnum_TabStyle.simple)
@@ -731,11 +731,11 @@ using CLDBCommon;
                     if (kkMap.ContainsKey(oldKk))
                     {
                         grpKey = kkMap[oldKk];
-                        if (!kBfs.ContainsKey(grpKey))
+                        if (!groups.ContainsKey(grpKey))
                         {
                             bf1 = new CaseGroup();
                             bf1.grpKey = grpKey;
-                            kBfs.Add(grpKey, bf1);
+                            groups.Add(grpKey, bf1);
                         }
                     }
                     else
@@ -745,7 +745,7 @@ using CLDBCommon;
                         kkMap.Add(oldKk, grpKey);
                         bf1 = new CaseGroup();
                         bf1.grpKey = grpKey;
-                        kBfs.Add(grpKey, bf1);
+                        groups.Add(grpKey, bf1);
                     }
                     sql = "update " + ruleId + " set kk=? where rowid=" + rs.get_fieldsInt(1, 0);
                     ps = new cESParams();
