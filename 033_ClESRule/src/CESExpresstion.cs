@@ -15,18 +15,18 @@ namespace ClESRule
         {
             get
             {
-                return Module1.qn(this.m_pESExpr);
+                return Module1.GetFormDataIn(this.m_pESExpr);
             }
             set
             {
-                Module1.qm(this.m_pESExpr, value);
+                Module1.SetFormDataIn(this.m_pESExpr, value);
             }
         }
         public unsafe int ErrNumber
         {
             get
             {
-                return Module1.qk(this.m_pESExpr);
+                return Module1.GetErrNumber(this.m_pESExpr);
             }
         }
         public unsafe bool UseIsNull
@@ -36,12 +36,12 @@ namespace ClESRule
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                return Module1.qp(this.m_pESExpr);
+                return Module1.GetUseIsNull(this.m_pESExpr);
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
             {
-                Module1.qo(this.m_pESExpr, value);
+                Module1.SetUseIsNull(this.m_pESExpr, value);
             }
         }
         public unsafe bool ThiscaseVarOn1RcId
@@ -49,12 +49,12 @@ namespace ClESRule
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                return Module1.qr(this.m_pESExpr);
+                return Module1.GetThiscaseVarOn1RcId(this.m_pESExpr);
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
             {
-                Module1.qs(this.m_pESExpr, value);
+                Module1.SetThiscaseVarOn1RcId(this.m_pESExpr, value);
             }
         }
         /// <summary>
@@ -64,15 +64,15 @@ namespace ClESRule
         [HandleProcessCorruptedStateExceptions]
         protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-            // An explicit Dispose call takes the rn path. A call with false takes the ro path, so
+            // An explicit Dispose call takes the ReleaseOnDispose path. A call with false takes the ReleaseOnFinalize path, so
             // the two cleanups never both run from one call.
             if (disposing)
             {
-                this.rn();
+                this.ReleaseOnDispose();
             }
             else
             {
-                this.ro();
+                this.ReleaseOnFinalize();
             }
         }
 

@@ -20,13 +20,13 @@ namespace ClESRule
     /// </summary>
     internal static unsafe class Module1
     {
-        internal static int qn(ESExpression* p) { return p->FormDataIn; }
-        internal static void qm(ESExpression* p, int v) { p->FormDataIn = v; }
-        internal static int qk(ESExpression* p) { return p->ErrNumber; }
-        internal static bool qp(ESExpression* p) { return p->UseIsNull; }
-        internal static void qo(ESExpression* p, bool v) { p->UseIsNull = v; }
-        internal static bool qr(ESExpression* p) { return p->ThiscaseVarOn1RcId; }
-        internal static void qs(ESExpression* p, bool v) { p->ThiscaseVarOn1RcId = v; }
+        internal static int GetFormDataIn(ESExpression* p) { return p->FormDataIn; }
+        internal static void SetFormDataIn(ESExpression* p, int v) { p->FormDataIn = v; }
+        internal static int GetErrNumber(ESExpression* p) { return p->ErrNumber; }
+        internal static bool GetUseIsNull(ESExpression* p) { return p->UseIsNull; }
+        internal static void SetUseIsNull(ESExpression* p, bool v) { p->UseIsNull = v; }
+        internal static bool GetThiscaseVarOn1RcId(ESExpression* p) { return p->ThiscaseVarOn1RcId; }
+        internal static void SetThiscaseVarOn1RcId(ESExpression* p, bool v) { p->ThiscaseVarOn1RcId = v; }
     }
 
     public partial class CESExpresstion
@@ -42,13 +42,13 @@ namespace ClESRule
             Dispose(false);
         }
 
-        // Releases the parser state: rn from Dispose(), ro from the finalizer.
-        private unsafe void rn()
+        // Releases the parser state: ReleaseOnDispose from Dispose(), ReleaseOnFinalize from the finalizer.
+        private unsafe void ReleaseOnDispose()
         {
-            ro();
+            ReleaseOnFinalize();
         }
 
-        private unsafe void ro()
+        private unsafe void ReleaseOnFinalize()
         {
             if (m_pESExpr != null)
             {
