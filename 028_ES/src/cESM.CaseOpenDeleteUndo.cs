@@ -468,9 +468,9 @@ using CLDBCommon;
                 this.PackDeletedRules(rulesCache);
 
                 casePicRepo.AddDelCases(delRcIds, false, "", CESEnum_PicOrLink.none);
-                bool fh;
-                fh = this.CommitTrans(ref flag);
-                if (fh)
+                bool committed;
+                committed = this.CommitTrans(ref flag);
+                if (committed)
                 {
                     if (singleStep)
                     {
@@ -483,7 +483,7 @@ using CLDBCommon;
                     // wiId, e.g. "7,9" and "5" give "7,9,5".
                     QueueFwNotice(wiId, "", string.IsNullOrEmpty(delWiIds) ? wiId : delWiIds + "," + wiId);
                 }
-                return fh;
+                return committed;
             }
             catch (System.Exception e)
             {
@@ -512,14 +512,14 @@ using CLDBCommon;
         /// <param name="propertyce"></param>
         private void reverseCommit(string wiId, ref string delWiIds, ref string delRcIds, ref cWorkItems wiSet,ref cSaveResult saveResult, bool trans2 = false, bool checkExists = true, bool oneStep = false, string propertyce="")
         {
-            bool lg;
+            bool canUndo;
             // With checkExists false, a missing work item ends the call quietly, because wi is
             // then null.
             if (wiSet == null)
             {
                 wiSet = new cWorkItems();
-                lg= procInstRepo.CanUndo(wiId, ref wiSet);
-                if (checkExists && !lg) ThrowError(procInstRepo.ErrInfo);
+                canUndo= procInstRepo.CanUndo(wiId, ref wiSet);
+                if (checkExists && !canUndo) ThrowError(procInstRepo.ErrInfo);
             }
             cWorkItem wi = wiSet.Item(wiId);
             if (wi == null) return;
@@ -528,8 +528,8 @@ using CLDBCommon;
             int piTmpId = wi.TId;
             string piTmpName = wi.TName;
             // Delete rules are loaded for the work item's template id.
-            cRules li = GetCachedRules(rtId, 2.ToString(), piTmpId);
-            ExecRules(ref saveResult, li, rtId, rcId, ref delWiIds, propertyce, curOperator.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
+            cRules delRules = GetCachedRules(rtId, 2.ToString(), piTmpId);
+            ExecRules(ref saveResult, delRules, rtId, rcId, ref delWiIds, propertyce, curOperator.UserId, piTmpId, piTmpName, false, true, Enum_DataIn.eDataInServerDB, "");
 
             //将缓存转储修改规则的计算表达式删除,保证下次签名生成时刷新生效
             CreateCalFld(rtId, rcId, piTmpId, false, null, true);
