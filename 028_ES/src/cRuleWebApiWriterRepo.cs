@@ -53,7 +53,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
     /// Builds the rule at rowIdx of the main table from the loaded sub tables. Sub table rows are
     /// matched by RuleId because after GetList they hold rows for every loaded rule.
     /// </summary>
-    cRuleWebApiWriter bbo(int rowIdx = 0)
+    cRuleWebApiWriter _GetBO(int rowIdx = 0)
     {
         cRuleWebApiWriter rules = new cRuleWebApiWriter();
         rules.ExistsInDB = true;
@@ -220,7 +220,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             return null;
         }
 
-        cRuleWebApiWriter rule = bbo();
+        cRuleWebApiWriter rule = _GetBO();
 
         if (getDestWebApi)
         {
@@ -247,7 +247,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             return null;
         }
 
-        return bbo();
+        return _GetBO();
     }
 
 
@@ -370,7 +370,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             List<cRuleWebApiWriter> rules = new List<cRuleWebApiWriter>();
             for (int i = 0; i < this.MainTable.RecordNum; i++)
             {
-                rule = this.bbo(i);
+                rule = this._GetBO(i);
                 rules.Add(rule);
             }
 
@@ -421,7 +421,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             cRuleWebApiWriters rules = new cRuleWebApiWriters();
             for (int i = 0; i < this.MainTable.RecordNum; i++)
             {
-                rules.Add(bbo(i));
+                rules.Add(_GetBO(i));
             }
             return rules;
         }
@@ -453,7 +453,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
             cRuleWebApiWriters rules = new cRuleWebApiWriters();
             for (int i = 0; i < this.MainTable.RecordNum; i++)
             {
-                rules.Add(bbo(i));
+                rules.Add(_GetBO(i));
             }
             return rules;
         }
