@@ -303,7 +303,7 @@ public partial class cESM : BaseDBOperator
         cf = rtfInfo.Cf;
     }
 
-    void acd(IESRecordset rs, cRuleBase rule, string rcId, string wkDirKey, string xlsFile = "")
+    void QueueRuleMails(IESRecordset rs, cRuleBase rule, string rcId, string wkDirKey, string xlsFile = "")
     {
         if (rs.eof)
         {

@@ -565,7 +565,7 @@ using System.Collections.Generic;
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleMail)
                             {
-                                acd(rs, rule, rcId, kk, fileName);
+                                QueueRuleMails(rs, rule, rcId, kk, fileName);
                             }
                             if (rule.RuleType == Enum_RuleType.eRuleUser)
                             {
