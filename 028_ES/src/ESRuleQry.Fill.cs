@@ -162,7 +162,7 @@ public class ESRuleQry_FillSet:BOList<ESRuleQry_FillItem>
         }
         Desc = descF;
     }
-    private enum bt
+    private enum FillDescMsgId
     {
         setVal = 35600,
         setOption = 35601,//设置 选择项 
