@@ -175,7 +175,7 @@ public partial class cESM : BaseDBOperator
             string prompt = saveResult.sPrompt;
             string openIds = saveResult.OpenIds;
             string newWiIds = saveResult.newNormalWiIds;
-            procInstRepo.gyx(oper, rcId, dataKey, wiId, ref ifSuspend, ref ifEnd, ref prompt, ref openIds, ref newWiIds, ifTmpSave, actionName, autoCommitType, false, false, extInfo, extParam, step, rtId);
+            procInstRepo.SubmitWorkItem(oper, rcId, dataKey, wiId, ref ifSuspend, ref ifEnd, ref prompt, ref openIds, ref newWiIds, ifTmpSave, actionName, autoCommitType, false, false, extInfo, extParam, step, rtId);
             saveResult.sPrompt = prompt;
             saveResult.OpenIds = openIds;
             saveResult.newNormalWiIds = newWiIds;

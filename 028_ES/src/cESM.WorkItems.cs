@@ -516,13 +516,13 @@ using CLDBCommon;
             ref string newWiId, ref string delIds, ref string picsToDel, ref cSaveResult saveResult, ref string rcIds, //返回参数
             string kk = "", string formFile = "")
         {
-            // procInstRepo.gyt fills firstWiId, wis, picIds and delPics. delIds and rcIds are passed by
-            // value, so gyt reads them but cannot extend them.
+            // procInstRepo.RevertWis fills firstWiId, wis, picIds and delPics. delIds and rcIds are passed by
+            // value, so RevertWis reads them but cannot extend them.
             string firstWiId = "";
             cWorkItems wis = new cWorkItems();
             string picIds = "";
             string delPics = "";
-            if (!procInstRepo.gyt(wiId, returnType, ref firstWiId, ref wis, ref picIds, delIds, ref delPics,rcIds))
+            if (!procInstRepo.RevertWis(wiId, returnType, ref firstWiId, ref wis, ref picIds, delIds, ref delPics,rcIds))
             {
                 ThrowError(35520 /*错误 %1 */, procInstRepo.ErrDescription);
             }
@@ -565,9 +565,9 @@ using CLDBCommon;
             if (!string.IsNullOrEmpty(firstWiId))
             {
                 reverseCommit(firstWiId, ref delIds, ref picsToDel, ref wis, ref saveResult, true, true, true, kk);
-                // Sending back to the starter repeats from the rebuilt item until gyt gives no
+                // Sending back to the starter repeats from the rebuilt item until RevertWis gives no
                 // earlier one. The recursive call overwrites firstWiId only when it finds one, so
-                // newWiId ends as the earliest work item reached. Only gyt ends the recursion.
+                // newWiId ends as the earliest work item reached. Only RevertWis ends the recursion.
                 if (returnType == CESEnum_wfTaskReturnType.backToStarter)
                 {
                     wiId = firstWiId;

@@ -489,7 +489,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
         if (lastRcId != "")
             rcWiIds.Add(lastRcId, rcWiIdList);
     }
-    internal bool gyt(string curWiId, CESEnum_wfTaskReturnType returnType, ref string recolorWiId, ref cWorkItems workItems, ref string multiFillWiIds, string extraWiIds, ref string branchWiIds, string resetWiIds)
+    internal bool RevertWis(string curWiId, CESEnum_wfTaskReturnType returnType, ref string recolorWiId, ref cWorkItems workItems, ref string multiFillWiIds, string extraWiIds, ref string branchWiIds, string resetWiIds)
     {
         bool passedTrans = false;
         List<string> inWiIds = new List<string>();
@@ -709,7 +709,7 @@ where rc.RcId=? and rc.WiId=? and rc.RcId=v.RcId and v.WiId=wi.WiId";
 
 
 
-    internal void gyx(CESType_Operator oper, string rcId, string anchorTaskType, string wiId, ref bool reserved, ref bool committed, ref string prompt, ref string message, ref string newWiIds, bool stopAfterCommit = false, string remark ="", Enum_AutoCommitType autoCommitType = Enum_AutoCommitType.None, bool reserved1 = false, bool reserved2 = false, string presetFillerList = "", string autoPiId = "", int autoTaskId = 0, string autoRtId = "")
+    internal void SubmitWorkItem(CESType_Operator oper, string rcId, string anchorTaskType, string wiId, ref bool reserved, ref bool committed, ref string prompt, ref string message, ref string newWiIds, bool stopAfterCommit = false, string remark ="", Enum_AutoCommitType autoCommitType = Enum_AutoCommitType.None, bool reserved1 = false, bool reserved2 = false, string presetFillerList = "", string autoPiId = "", int autoTaskId = 0, string autoRtId = "")
     {
         ResetNoticeBuffer();
         cWorkItem w = null;
