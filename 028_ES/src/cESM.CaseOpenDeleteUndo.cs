@@ -990,9 +990,7 @@ using CLDBCommon;
                 logText = logName + ", " + repCase.Desc + "," + (readOnly ? GetErrMsg( 53152) : GetErrMsg( 53153));//'只读&编辑方式）'
                 
                 DBHelper.LogAction(this.m_oDba, this.m_oConnState, logName, logText, rtId, rcId, wiId, CESEnum_LogType.UserOperation);
-                bool committed;
-                committed = this.CommitTrans(ref bTrans);
-                return committed;
+                return this.CommitTrans(ref bTrans);
             }
             catch (Exception ex)
             {
