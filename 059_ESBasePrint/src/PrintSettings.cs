@@ -297,12 +297,12 @@ internal class PrintSettings
 	internal static System.Drawing.Color IntToColor(int value)
 	{
 		// The low byte becomes red and the high byte blue, e.g. 0x0000FF gives pure red.
-		int blue = 255 & value;
-		int num = 65280 & value;
-		num >>= 8;
-		int num2 = 16711680 & value;
-		num2 >>= 16;
-		return System.Drawing.Color.FromArgb(blue, num, num2);
+		int red = 255 & value;
+		int green = 65280 & value;
+		green >>= 8;
+		int blue = 16711680 & value;
+		blue >>= 16;
+		return System.Drawing.Color.FromArgb(red, green, blue);
 	}
 
 	internal static int ColorToInt(System.Drawing.Color color)
