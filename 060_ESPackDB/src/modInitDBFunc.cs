@@ -146,20 +146,20 @@ public class modInitDBFunc
 	{
 		try
 		{
-			string str3;
+			string filePath;
             string fileName;
             string str8;
             string str9;
             string str10;
             string str11;
             string str12;
-            string str13 = "";
-			int num = 0;
+            string fileNames = "";
+			int fileId = 0;
 			int num2;
-			int num3;
-            int num4;
+			int folder;
+            int coverExists;
             string[] strArray;
-            string str15;
+            string line;
 			string path = Path.Combine(StartupPath(), "ESUpgFile.txt");
 			if (!File.Exists(path))
 			{
@@ -169,14 +169,14 @@ public class modInitDBFunc
 			cESParams fieldValue1 = new cESParams();
 			while (!reader.EndOfStream)
 			{
-				str15 = reader.ReadLine().Trim();
-				strArray = str15.Split(new char[] { ',' });
+				line = reader.ReadLine().Trim();
+				strArray = line.Split(new char[] { ',' });
 				fileName = strArray[0];
-				str3 = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
-				if (!File.Exists(str3))
+				filePath = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
+				if (!File.Exists(filePath))
 				{
-					str3 = StartupPath() + Path.DirectorySeparatorChar + fileName;
-					if (!File.Exists(str3))
+					filePath = StartupPath() + Path.DirectorySeparatorChar + fileName;
+					if (!File.Exists(filePath))
 					{
 						continue;
 					}
@@ -184,22 +184,22 @@ public class modInitDBFunc
 				// A line with fewer than five fields, or with fields that are not numbers, throws
 				// here and stops the whole import.
 				num2 = int.Parse(strArray[1]);
-				num3 = int.Parse(strArray[2]);
-				num4 = int.Parse(strArray[3]);
+				folder = int.Parse(strArray[2]);
+				coverExists = int.Parse(strArray[3]);
 				str8 = strArray[4];
 				str9 = DBHelper.EncryptSM4(str8, "<SM4_KEY_1>");
                 str10 = DBHelper.EncryptSM4(DateTime.Now.ToString(), "<SM4_KEY_2>");
                 str11 = DBHelper.EncryptSM4(str10, "<SM4_KEY_3>");
                 str12 = DBHelper.EncryptSM4(str8, "<SM4_KEY_4>");
 
-				num++;
+				fileId++;
 				// Each line's Sets at the fixed slot indexes 0 to 9 add the next row of fieldValue1,
 				// so the one insert after the loop writes a row for every line.
-				fieldValue1.SetInt(0, "fileId", num);
+				fieldValue1.SetInt(0, "fileId", fileId);
 				fieldValue1.SetText(1, "fileName", fileName);
 				fieldValue1.SetInt(2, "ifNeedReg", num2);
-				fieldValue1.SetInt(3, "folder", num3);
-				fieldValue1.SetInt(4, "coverExists", num4);
+				fieldValue1.SetInt(3, "folder", folder);
+				fieldValue1.SetInt(4, "coverExists", coverExists);
                 fieldValue1.SetText(5, "tmpDel", str8);
                 fieldValue1.SetText(6, "tmpAdd", str9);
 
@@ -207,7 +207,7 @@ public class modInitDBFunc
                 fieldValue1.SetText(8, "tmpDesc", str11);
                 fieldValue1.SetText(9, "tmpEnt", str12);
 
-                Pubfunc.f_appItemToList(fileName, ref str13, ",", false);
+                Pubfunc.f_appItemToList(fileName, ref fileNames, ",", false);
 			}
 			reader.Close();
 
@@ -239,26 +239,26 @@ public class modInitDBFunc
 			string[] strArray2;
             cESParams fieldValue2;
             cESParams condition;
-			if (num > 0)
+			if (fileId > 0)
 			{
-				// str13 holds only names that were found; blobs are loaded from "source", or else
+				// fileNames holds only names that were found; blobs are loaded from "source", or else
 				// from the startup folder.
-				strArray2 = str13.Split(new char[] { ',' });
+				strArray2 = fileNames.Split(new char[] { ',' });
 				for (num2 = 0; num2 < strArray2.Length; num2++)
 				{
                     modMain.showMsg(strArray2[num2]);
                     fieldValue2 = new cESParams();
                     condition = new cESParams();
                     fileName = strArray2[num2];
-                    str3 = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
-                    if (!File.Exists(str3))
+                    filePath = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
+                    if (!File.Exists(filePath))
                     {
-                        str3 = StartupPath() + Path.DirectorySeparatorChar + fileName;
+                        filePath = StartupPath() + Path.DirectorySeparatorChar + fileName;
                     }
-                    if (File.Exists(str3))
+                    if (File.Exists(filePath))
                     {
                         condition.SetText(0, "fileName", fileName);
-                        fieldValue2.SetBlob(0, "content", str3);
+                        fieldValue2.SetBlob(0, "content", filePath);
                         //--- 当录入的数据较大时，执行会导致超时
                         int blobTryCount = 0;
                         while (true)
