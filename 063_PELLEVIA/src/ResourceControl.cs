@@ -81,7 +81,7 @@ public class ResourceControl
             case "MyNewTree":
                 if (ctrl.ContextMenuStrip != null)
                 {
-                    LoadResStrings((Control)ctrl.ContextMenuStrip);
+                    LoadResStrings(ctrl.ContextMenuStrip);
                 }
                 return;
 

@@ -66,7 +66,7 @@ namespace PELLEVIA
       }
       catch (Exception ex)
       {
-        ErrorControl.EchoError((Form) this, -1, "frmPub_MsgLog.Load() " + ex.Message);
+        ErrorControl.EchoError(this, -1, "frmPub_MsgLog.Load() " + ex.Message);
       }
     }
 
@@ -224,7 +224,7 @@ namespace PELLEVIA
       }
       catch (Exception ex)
       {
-        ErrorControl.EchoError((Form) this, -1, "SaveFile.Save() " + ex.Message);
+        ErrorControl.EchoError(this, -1, "SaveFile.Save() " + ex.Message);
       }
       finally
       {
@@ -262,7 +262,7 @@ namespace PELLEVIA
     [MethodImpl(MethodImplOptions.NoInlining)]
     private void InitializeComponent()
     {
-      this.components = (IContainer) new Container();
+      this.components = new Container();
       ComponentResourceManager componentResourceManager = new ComponentResourceManager(typeof (frmPub_MsgLog));
       this.ImageSys = new ImageList(this.components);
       this.txtCont = new RichTextBox();
@@ -289,24 +289,24 @@ namespace PELLEVIA
       this.txtCont.TabIndex = 12;
       this.txtCont.Text = "";
       this.tvUsers.Anchor = AnchorStyles.Top | AnchorStyles.Bottom | AnchorStyles.Left;
-      ((TreeView) this.tvUsers).HideSelection = false;
-      ((TreeView) this.tvUsers).ImageIndex = 0;
-      ((TreeView) this.tvUsers).ImageList = this.ImageSys;
-      ((TreeView) this.tvUsers).ItemHeight = 16;
+      this.tvUsers.HideSelection = false;
+      this.tvUsers.ImageIndex = 0;
+      this.tvUsers.ImageList = this.ImageSys;
+      this.tvUsers.ItemHeight = 16;
       this.tvUsers.LeafOnly = false;
-      ((Control) this.tvUsers).Location = new Point(12, 39);
+      this.tvUsers.Location = new Point(12, 39);
       this.tvUsers.MultiSelect = false;
-      ((Control) this.tvUsers).Name = nameof (tvUsers);
-      ((TreeView) this.tvUsers).SelectedImageIndex = 0;
-      ((Control) this.tvUsers).Size = new Size(204, 452);
-      ((Control) this.tvUsers).TabIndex = 11;
-      ((TreeView) this.tvUsers).AfterSelect += new TreeViewEventHandler(this.tvUsers_AfterSelect);
-      ((TreeView) this.tvUsers).NodeMouseClick += new TreeNodeMouseClickEventHandler(this.tvUsers_NodeMouseClick);
+      this.tvUsers.Name = nameof (tvUsers);
+      this.tvUsers.SelectedImageIndex = 0;
+      this.tvUsers.Size = new Size(204, 452);
+      this.tvUsers.TabIndex = 11;
+      this.tvUsers.AfterSelect += new TreeViewEventHandler(this.tvUsers_AfterSelect);
+      this.tvUsers.NodeMouseClick += new TreeNodeMouseClickEventHandler(this.tvUsers_NodeMouseClick);
       this.btnCancel.Location = new Point(699, 497);
       this.btnCancel.Name = "btnCancel";
       this.btnCancel.Size = new Size(75, 23);
       this.btnCancel.TabIndex = 4;
-      this.btnCancel.Tag = (object) "取消";
+      this.btnCancel.Tag = "取消";
       this.btnCancel.Text = "关闭(&D)";
       this.btnCancel.UseVisualStyleBackColor = true;
       this.btnCancel.Click += new EventHandler(this.btnCancel_Click);
@@ -314,7 +314,7 @@ namespace PELLEVIA
       this.btnOK.Name = "btnOK";
       this.btnOK.Size = new Size(75, 23);
       this.btnOK.TabIndex = 3;
-      this.btnOK.Tag = (object) "确定";
+      this.btnOK.Tag = "确定";
       this.btnOK.Text = "确认(&O)";
       this.btnOK.UseVisualStyleBackColor = true;
       this.btnOK.Click += new EventHandler(this.btnOK_Click);
@@ -325,7 +325,7 @@ namespace PELLEVIA
       this.lbFont.Size = new Size(29, 12);
       this.lbFont.TabIndex = 2;
       this.lbFont.TabStop = true;
-      this.lbFont.Tag = (object) "字体";
+      this.lbFont.Tag = "字体";
       this.lbFont.Text = "字体";
       this.lbFont.LinkClicked += new LinkLabelLinkClickedEventHandler(this.lbFont_LinkClicked);
       this.lbClear.LinkBehavior = LinkBehavior.HoverUnderline;
@@ -334,7 +334,7 @@ namespace PELLEVIA
       this.lbClear.Size = new Size(65, 12);
       this.lbClear.TabIndex = 1;
       this.lbClear.TabStop = true;
-      this.lbClear.Tag = (object) "清除";
+      this.lbClear.Tag = "清除";
       this.lbClear.Text = "清除(&C)";
       this.lbClear.TextAlign = ContentAlignment.TopRight;
       this.lbClear.LinkClicked += new LinkLabelLinkClickedEventHandler(this.lbClear_LinkClicked);
@@ -353,33 +353,33 @@ namespace PELLEVIA
       this.lnkSave.Size = new Size(53, 12);
       this.lnkSave.TabIndex = 2;
       this.lnkSave.TabStop = true;
-      this.lnkSave.Tag = (object) "另存";
+      this.lnkSave.Tag = "另存";
       this.lnkSave.Text = "另存(&S)";
       this.lnkSave.LinkClicked += new LinkLabelLinkClickedEventHandler(this.lnkSave_LinkClicked);
       this.cmsUser.Items.AddRange(new ToolStripItem[1]
       {
-        (ToolStripItem) this.mnuClear
+        this.mnuClear
       });
       this.cmsUser.Name = "cmsUser";
       this.cmsUser.Size = new Size(125, 26);
       this.mnuClear.Name = "mnuClear";
       this.mnuClear.Size = new Size(124, 22);
-      this.mnuClear.Tag = (object) "聊天记录";
+      this.mnuClear.Tag = "聊天记录";
       this.mnuClear.Text = "清除聊天记录";
       this.mnuClear.Click += new EventHandler(this.mnuClear_Click);
       this.AutoScaleDimensions = new SizeF(6f, 12f);
       this.AutoScaleMode = AutoScaleMode.Font;
       this.ClientSize = new Size(786, 532);
-      this.Controls.Add((Control) this.txtCont);
-      this.Controls.Add((Control) this.tvUsers);
-      this.Controls.Add((Control) this.btnCancel);
-      this.Controls.Add((Control) this.btnOK);
-      this.Controls.Add((Control) this.lnkSave);
-      this.Controls.Add((Control) this.lbFont);
-      this.Controls.Add((Control) this.lbClear);
-      this.Controls.Add((Control) this.dtpDtime);
+      this.Controls.Add(this.txtCont);
+      this.Controls.Add(this.tvUsers);
+      this.Controls.Add(this.btnCancel);
+      this.Controls.Add(this.btnOK);
+      this.Controls.Add(this.lnkSave);
+      this.Controls.Add(this.lbFont);
+      this.Controls.Add(this.lbClear);
+      this.Controls.Add(this.dtpDtime);
       this.Name = nameof (frmPub_MsgLog);
-      this.Tag = (object) "消息记录";
+      this.Tag = "消息记录";
       this.Text = "消息记录";
       this.Load += new EventHandler(this.frm_Load);
       this.cmsUser.ResumeLayout(false);

@@ -37,7 +37,7 @@ namespace PELLEVIA
         /// </summary>
         private void frmPub_IMShow_Load(object sender, EventArgs e)
         {
-            ((BOSet)this.g_WorkItems).Connect(Global.g_connState, "", "");
+            this.g_WorkItems.Connect(Global.g_connState, "", "");
             this.btnDeal.Enabled = false;
         }
 

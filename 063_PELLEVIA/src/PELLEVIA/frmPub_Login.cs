@@ -570,12 +570,12 @@ namespace PELLEVIA
                 {
                     if (ldapField.ToLower() == "distinguishedname")
                     {
-                        dn = ((ResultPropertyValueCollection)(((ResultPropertyCollection)(fields))[ldapField]))[0].ToString();
+                        dn = fields[ldapField][0].ToString();
                         break;
                     }
                     if (ldapField.ToLower() == "adspath")
                     {
-                        adsPath = ((ResultPropertyValueCollection)(((ResultPropertyCollection)(fields))[ldapField]))[0].ToString();
+                        adsPath = fields[ldapField][0].ToString();
                     }
                 }
                 if (dn == "" && adsPath != "")
