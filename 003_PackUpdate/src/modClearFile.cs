@@ -28,10 +28,10 @@ public class modClearFile
         // pFrom must be a double-null-terminated list; marshalling supplies one terminator and
         // this adds the other.
         lpFileOp.pFrom = str + "\0";
-        lpFileOp.TargetPath = (string)null;
+        lpFileOp.TargetPath = null;
         // 80 is FOF_NOCONFIRMATION (16) plus FOF_ALLOWUNDO (64): no prompt, and the files go to
         // the Recycle Bin.
-        lpFileOp.fFlags = (ushort)80;
+        lpFileOp.fFlags = 80;
         // The result is returned but ClearFile ignores it, so a failed move is not reported.
         return SHFileOperation(lpFileOp);
     }

@@ -165,14 +165,14 @@ public partial class MainForm : Form
     {
         // Clamps to Maximum so extra steps never push Value out of range, which ProgressBar
         // rejects.
-        if ((prg.Value + (int)prg.Step) > prg.Maximum)
+        if ((prg.Value + prg.Step) > prg.Maximum)
         {
             //如果当前值已经大于或最大值，那么直接等于最大值就行了。
             prg.Value = prg.Maximum;
         }
         else
         {
-            prg.Value += (int)prg.Step;
+            prg.Value += prg.Step;
         }
         // Detection and repair run on the UI thread, so the bar only repaints when messages are
         // pumped here.

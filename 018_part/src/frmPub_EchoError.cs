@@ -125,7 +125,7 @@ public class frmPub_EchoError : baseForm
     m_sErrSource=source;
     //窗体首先显示的位置为父窗体的正中间位置
     StartPosition = FormStartPosition.CenterParent;
-    return (ShowDialog((IWin32Window)parent));	
+    return (ShowDialog(parent));	
   }
 
   private void btnHowTo_Click(object sender, EventArgs e)

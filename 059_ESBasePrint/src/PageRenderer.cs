@@ -241,8 +241,8 @@ internal class PageRenderer
                 }
                 // The scaled size is truncated to whole points, e.g. size 11 at scale 1.5 gives
                 // 16, not 16.5.
-                emSize = ((int)((float)emSize * scale));
-                font = new global::System.Drawing.Font(family, (float)emSize, fontStyle);
+                emSize = ((int)(emSize * scale));
+                font = new global::System.Drawing.Font(family, emSize, fontStyle);
                 result = true;
             }
         }

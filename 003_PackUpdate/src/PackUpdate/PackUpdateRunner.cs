@@ -121,7 +121,7 @@ namespace PackUpdate
             }
             finally
             {
-                packForm = (frmAu_Pack)null;
+                packForm = null;
             }
         }
 

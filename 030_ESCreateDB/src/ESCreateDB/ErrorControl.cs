@@ -33,7 +33,7 @@ namespace  ESCreateDB
             // 40208.
             if (errorNumber < 0 && errorNumber > vbObjectError)
             {
-                nErr = (int)(errorNumber - vbObjectError);
+                nErr = errorNumber - vbObjectError;
             }
             else
             {

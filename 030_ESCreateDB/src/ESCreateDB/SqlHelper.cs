@@ -365,7 +365,7 @@ namespace  ESCreateDB
 
                     if (dba.DBMSType == CLDBCommon.DBMSTypes.dbmsMySQLNew)
                     {
-                        int offset = (int)((pageNo - 1) * pageSize);
+                        int offset = (pageNo - 1) * pageSize;
 
                         sql = MakeSql(selectPart, fromPart, wherePart, orderPart, false, hasDistinct, n, offset, dba.DBMSType);
                         ls.Add(sql);
@@ -405,7 +405,7 @@ namespace  ESCreateDB
                     {
                         if (dba.DBMSType == CLDBCommon.DBMSTypes.dbmsMySQLNew)
                         {
-                            int offset = (int)((pageNo - 1) * pageSize);
+                            int offset = (pageNo - 1) * pageSize;
                             sql = MakeSql(selectPart, fromPart, wherePart, orderPart, false, hasDistinct, pageSize, offset, dba.DBMSType);
                             ls.Add(sql);
                         }

@@ -147,15 +147,15 @@ namespace ESCreateDB
                 char[] lpData = new char[1024];
                 // This is the buffer size in bytes. With CharSet.Auto the Unicode call writes two
                 // bytes per character, so at most 512 of the 1024 chars are filled.
-                uint lpcbData = (uint)1024;
+                uint lpcbData = 1024;
                 uint lpType = 0;
 
                 IntPtr ptr = IntPtr.Zero;
                 if (Wow64DisableWow64FsRedirection(ref ptr))
                 {
-                    RegOpenKeyEx(hKey, subKeyName, (uint)0, samDesired, out regKeyHandle);
+                    RegOpenKeyEx(hKey, subKeyName, 0, samDesired, out regKeyHandle);
                     RegDisableReflectionKey(regKeyHandle);
-                    RegQueryValueEx(regKeyHandle, keyName, (int)0, out lpType, lpData, ref lpcbData);
+                    RegQueryValueEx(regKeyHandle, keyName, 0, out lpType, lpData, ref lpcbData);
                     RegEnableReflectionKey(regKeyHandle);
                 }
 

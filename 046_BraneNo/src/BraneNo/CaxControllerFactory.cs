@@ -187,7 +187,7 @@ namespace BraneNo
                 SetError(-1, "还不支持此cad类型 " + docType);
                 return null;
             }
-            ICaxController caxer = Ctrl as ICaxController;
+            ICaxController caxer = Ctrl;
             caxer.DocType = docType;
             caxer.EsCaxVersion = esCaxVer;
             // The appName parameter of ConnectApplication receives handleOfCaxApp here.

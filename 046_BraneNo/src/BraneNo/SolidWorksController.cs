@@ -203,7 +203,7 @@ namespace BraneNo
 				                                        BindingFlags.Default | BindingFlags.InvokeMethod,
 				                                        null,
 				                                        m_caxAddInObject,
-				                                        new Object[] { (object)caxEventSrc });
+				                                        new Object[] { caxEventSrc });
                 Logger.WriteLogInfo("after SetEventSrc", "ces_cax_log.txt", true, "");
 
 				// 设置工作目录
