@@ -215,20 +215,20 @@ namespace PELLEVIA
 		}
 		public bool ConfirmExit()
 		{
-			bool flag = false;
+			bool fileSending = false;
 			// Stops at the first chat window that is still sending a file. If the user declines to
 			// interrupt, returning false keeps the form open.
 			if (AppState.OpenForms.Count > 0)
 			{
 				foreach (MessageForm im in AppState.OpenForms.Values)
 				{
-					flag = im.IsFileSending();
-					if (flag)
+					fileSending = im.IsFileSending();
+					if (fileSending)
 					{
 						break;
 					}
 				}
-				if (flag)
+				if (fileSending)
 				{
 					if (MessageBox.Show("您确定要中断文件传送吗？", "提示信息", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
 					{
@@ -379,12 +379,12 @@ namespace PELLEVIA
 				return;
 			}
 
-			string[] array = ids.Split(new char[] { ',' });
+			string[] userIds = ids.Split(new char[] { ',' });
 			foreach (TreeNode treeNode in nodes)
 			{
 				if (treeNode.Nodes.Count == 0)
 				{
-					foreach (string str in array)
+					foreach (string str in userIds)
 					{
 						if (treeNode.Name.EndsWith("-U-" + str))
 						{
@@ -416,12 +416,12 @@ namespace PELLEVIA
 			{
 				return;
 			}
-			string[] array = ids.Split(new char[] { ',' });
-			for (int i = 0; i < array.Length; i++)
+			string[] userIds = ids.Split(new char[] { ',' });
+			for (int i = 0; i < userIds.Length; i++)
 			{
-				if (!onlineIds.Contains(array[i]))
+				if (!onlineIds.Contains(userIds[i]))
 				{
-					onlineIds.Add(array[i]);
+					onlineIds.Add(userIds[i]);
 				}
 			}
 		}
@@ -431,12 +431,12 @@ namespace PELLEVIA
 			{
 				return;
 			}
-			string[] array = ids.Split(new char[] { ',' });
-			for (int i = 0; i < array.Length; i++)
+			string[] userIds = ids.Split(new char[] { ',' });
+			for (int i = 0; i < userIds.Length; i++)
 			{
-				if (onlineIds.Contains(array[i]))
+				if (onlineIds.Contains(userIds[i]))
 				{
-					onlineIds.Remove(array[i]);
+					onlineIds.Remove(userIds[i]);
 				}
 			}
 		}
@@ -524,8 +524,8 @@ namespace PELLEVIA
 		/// </summary>
 		public void AddRecentContact(int userId)
 		{
-			string text = "N0-U-" + userId.ToString();
-			if (contactTree.GetNode("N0").Nodes.ContainsKey(text))
+			string nodeName = "N0-U-" + userId.ToString();
+			if (contactTree.GetNode("N0").Nodes.ContainsKey(nodeName))
 			{
 				return;
 			}
@@ -556,12 +556,12 @@ namespace PELLEVIA
 				// Collects the department paths of the visible users. A department is shown only
 				// if its id occurs in one of those dot-separated paths, so departments with no
 				// visible member are left out.
-				string text = "";
+				string deptPaths = "";
 				foreach (ESUser current2 in this.users)
 				{
 					if (this.ShouldShow(current2.Id))
 					{
-						Pubfunc.f_appItemToList(current2.DeptPath, ref text, ",", false);
+						Pubfunc.f_appItemToList(current2.DeptPath, ref deptPaths, ",", false);
 					}
 				}
 				ESDepts eSDepts = this.GetDepts();
@@ -572,7 +572,7 @@ namespace PELLEVIA
 				foreach (ESDept current3 in eSDepts)
 				{
 					int id = current3.Id;
-					if (Pubfunc.f_itemExists(id.ToString(), text, "."))
+					if (Pubfunc.f_itemExists(id.ToString(), deptPaths, "."))
 					{
 						// Top-level departments (SuperId 0) go under N1. The others are attached
 						// to their parent "D" node, which has to be added before them in list
@@ -687,8 +687,8 @@ namespace PELLEVIA
 		/// </summary>
 		private int GetIdFromNodeName(string nodeName)
 		{
-			string[] array = nodeName.Split(new char[] { '-' });
-			return int.Parse(array[array.Length - 1]);
+			string[] parts = nodeName.Split(new char[] { '-' });
+			return int.Parse(parts[parts.Length - 1]);
 		}
 		/// <summary>
 		/// Offline contacts are shown only when the "show offline" option is checked.
@@ -699,9 +699,9 @@ namespace PELLEVIA
 		}
 		private void settingsLink_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e)
 		{
-			bool flag = false;
-			ShellActions.ShowPersonalSettings(ref flag, true);
-			if (flag)
+			bool changed = false;
+			ShellActions.ShowPersonalSettings(ref changed, true);
+			if (changed)
 			{
 				RefreshTree();
 			}
@@ -734,13 +734,13 @@ namespace PELLEVIA
 		}
 		private void createGroupItem_Click(object sender, EventArgs e)
 		{
-			string text = "";
+			string groupName = "";
 			GroupNameDialog nameDialog = new GroupNameDialog();
 			// The group exists only locally until a contact is moved into it.
-			if (nameDialog.ShowCreateGroupDialog(ref text) == DialogResult.OK)
+			if (nameDialog.ShowCreateGroupDialog(ref groupName) == DialogResult.OK)
 			{
-				contactTree.AddNode("G" + text, text, "", "right", "", false, false, false, default(System.Drawing.Color));
-				this.groups.Add(text);
+				contactTree.AddNode("G" + groupName, groupName, "", "right", "", false, false, false, default(System.Drawing.Color));
+				this.groups.Add(groupName);
 			}
 		}
 		private void contactUsItem_Click(object sender, EventArgs e)
@@ -765,8 +765,8 @@ namespace PELLEVIA
 			{
 				return;
 			}
-			int num = this.GetIdFromNodeName(selectedNode.Name);
-			if (!this.userRepo.DelImContact(AppState.CurrentUser.Id, num))
+			int contactId = this.GetIdFromNodeName(selectedNode.Name);
+			if (!this.userRepo.DelImContact(AppState.CurrentUser.Id, contactId))
 			{
 				MessageHelper.ReportError(this, this.userRepo.ErrNumber, this.userRepo.ErrDescription, "");
 				return;
@@ -778,16 +778,16 @@ namespace PELLEVIA
 			cMsgInfoNew.MsgInfo.SourceType = CESEnum_ImQSourceType.ESqmgDelContact;
 			cMsgInfoNew.UserInfo.ToJid = string.Concat(new object[]
 			{
-				num,
+				contactId,
 				":",
 				AppState.ConnectionState.db
 			}).ToLower();
 			AppState.ImSocket.Send(cMsgInfoNew.ToXml());
 			this.RefreshTree();
 			// The deleted contact's open chat window is closed.
-			if (AppState.OpenForms.ContainsKey(num))
+			if (AppState.OpenForms.ContainsKey(contactId))
 			{
-				MessageForm im = AppState.OpenForms[num];
+				MessageForm im = AppState.OpenForms[contactId];
 				if (im != null)
 				{
 					im.Close();
@@ -834,8 +834,8 @@ namespace PELLEVIA
 			{
 				groupName = toolStripMenuItem.Text;
 			}
-			int num = this.GetIdFromNodeName(contactTree.SelectedNode.Name);
-			if (!this.userRepo.UpdateContactGrp(AppState.CurrentUser.Id, num.ToString(), groupName))
+			int contactId = this.GetIdFromNodeName(contactTree.SelectedNode.Name);
+			if (!this.userRepo.UpdateContactGrp(AppState.CurrentUser.Id, contactId.ToString(), groupName))
 			{
 				MessageHelper.ReportError(this, this.userRepo.ErrNumber, this.userRepo.ErrDescription, "");
 				return;
@@ -887,12 +887,12 @@ namespace PELLEVIA
 			contactTree.SelectedNode = e.Node;
 			// A name that starts with "G" but has no "-U-" is the group itself, while "G-U-<id>"
 			// is a contact inside a group.
-			bool flag = e.Node.Name.StartsWith("G") && !e.Node.Name.Contains("-U-");
-			if (!flag)
+			bool isGroup = e.Node.Name.StartsWith("G") && !e.Node.Name.Contains("-U-");
+			if (!isGroup)
 			{
 				this.BuildMoveMenu(e.Node.Name);
 			}
-			this.ShowOperateMenu(flag ? MainForm.MenuKind.groupNode : MainForm.MenuKind.userNode);
+			this.ShowOperateMenu(isGroup ? MainForm.MenuKind.groupNode : MainForm.MenuKind.userNode);
 		}
 		private void contactTree_AfterExpand(object sender, TreeViewEventArgs e)
 		{
