@@ -43,43 +43,43 @@ namespace ESWindowsSecurity
             int count = eventLogSecurity.Entries.Count;
             EventLogEntry oLog;
             int number = 0;
-            int num = 10;
-            // TryParse sets num to 0 on failure, so bad input falls through to 100, not 10.
-            int.TryParse(txtNumSecurity.Text, out num);
-            if (num < 1)
+            int budget = 10;
+            // TryParse sets budget to 0 on failure, so bad input falls through to 100, not 10.
+            int.TryParse(txtNumSecurity.Text, out budget);
+            if (budget < 1)
             {
-                num = 100;
+                budget = 100;
             }
             // Reads newest first, so appended rows end up newest at the top.
-            for (int i = count - 1; number < num && i >= 0; i--)
+            for (int i = count - 1; number < budget && i >= 0; i--)
             {
                 number++;
                 oLog = eventLogSecurity.Entries[i];
                 parseLogEntrySecurity(oLog);
             }
             //许多系统错误不在安全日志中，而是在系统日志中
-            if (number < num)
+            if (number < budget)
             {
                 // The entry budget is shared: whatever the Security log did not use is spent on
-                // the System log, and the rest on the Application log. Example: num 100 with 30
+                // the System log, and the rest on the Application log. Example: budget 100 with 30
                 // Security entries reads 30 there and up to 70 from System; if System has only 20,
                 // Application gets up to 50. number counts entries read, not matches.
-                num = num - number;
+                budget = budget - number;
                 number = 0;
                 count = eventLogSystem.Entries.Count;
-                for (int i = count - 1; number < num && i >= 0; i--)
+                for (int i = count - 1; number < budget && i >= 0; i--)
                 {
                     number++;
                     oLog = eventLogSystem.Entries[i];
                     parseLogEntrySecurity_fromSystem(oLog);
                 }
             }
-            if (number < num)
+            if (number < budget)
             {
-                num = num - number;
+                budget = budget - number;
                 number = 0;
                 count = eventLogApplication.Entries.Count;
-                for (int i = count - 1; number < num && i >= 0; i--)
+                for (int i = count - 1; number < budget && i >= 0; i--)
                 {
                     number++;
                     oLog = eventLogApplication.Entries[i];
@@ -534,10 +534,10 @@ namespace ESWindowsSecurity
             //		源网络地址:- 是连接客户的IP
             //		源端口:							60091
             //1.查找“网络信息:”并且截断
-            int num = 0;
+            int logonType = 0;
             string s = this.getLines(ResourceExternal.LoadResString("R47","登录类型:"), message, "\r\n\r\n");
             // Unparsable logon types become 0 and are never counted.
-            int.TryParse(s, out num);
+            int.TryParse(s, out logonType);
             subItems.Add(s);
             s = this.getLines(ResourceExternal.LoadResString("R48","登录失败的帐户:"), message, "\r\n\r\n");
             string sUserName = this.getLines(ResourceExternal.LoadResString("R49","帐户名:"), s, "\r\n");
@@ -559,7 +559,7 @@ namespace ESWindowsSecurity
             //10 交互式，需要键盘本地操作,RDP(3389) 远程桌面链接 RDC客户端也拒绝访问
             //Remote Interactive：登陆类型为10 ，远程运行此登录会话的应用程序（3389）攻击是最多的
             //Cached Remote Interactive：单词理解为“被缓存的“，本登录会话的帐号密码被应用程序缓存在内存中
-            if (num == 3 || num == 10)
+            if (logonType == 3 || logonType == 10)
             {
                 if (!AppSetting.m_whiteList.Contains(sIP))
                 {
@@ -855,13 +855,13 @@ namespace ESWindowsSecurity
             int count = eventLogSystem.Entries.Count;
             EventLogEntry oLog;
             int number = 0;
-            int num = 10;
-            int.TryParse(txtNumSystem.Text, out num);
-            if (num < 1)
+            int budget = 10;
+            int.TryParse(txtNumSystem.Text, out budget);
+            if (budget < 1)
             {
-                num = 100;
+                budget = 100;
             }
-            for (int i = count - 1; number < num && i >= 0; i--)
+            for (int i = count - 1; number < budget && i >= 0; i--)
             {
                 number++;
                 oLog = eventLogSystem.Entries[i];
