@@ -63,29 +63,29 @@ namespace PackUpdate
                 }
                 else
                 {
-                    bool val_1 = false;
-                    int val_2 = 0;
-                    string val_3 = "";
+                    bool cancel = false;
+                    int failCount = 0;
+                    string failFiles = "";
                     packForm = new frmAu_Pack();
-                    packForm.ShowAndReturn(ref targetVersion, ref val_1, ref val_2, ref val_3);
-                    // val_1 set by the form ends the run with no message, version write or
+                    packForm.ShowAndReturn(ref targetVersion, ref cancel, ref failCount, ref failFiles);
+                    // cancel set by the form ends the run with no message, version write or
                     // cleanup.
-                    if (val_1)
+                    if (cancel)
                         return;
-                    if (val_2 != 0)
+                    if (failCount != 0)
                     {
                         int num = -1;
                         string resString = ResourceControl.LoadResString(28510, "自动更新组件下载失败，错误代码：%s,错误原因：%s");
                         string[] strArray = new string[2]
                         {
-              val_2.ToString(),
-              val_3
+              failCount.ToString(),
+              failFiles
                         };
                         ErrorControl.EchoError(null, num, ResourceControl.GetErrMsg(resString, strArray) + " " + ResourceControl.LoadResString(28512, "自动更新组件更新失败，需要客户端手工下载AutoUp.exe替换原有AutoUp.exe,然后启动AutoUp"), "");
                     }
                     else
                     {
-                        // Nonzero val_2 means the download failed, so the version is recorded and
+                        // Nonzero failCount means the download failed, so the version is recorded and
                         // cleanup run only on success.
                         modCustomSetting.SetLocalVersion(targetVersion, false);
                         modPackFunc.DeleteLocalDb("");
