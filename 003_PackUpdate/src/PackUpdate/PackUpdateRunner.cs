@@ -53,13 +53,12 @@ namespace PackUpdate
                 }
                 if (IsConfigRequired())
                 {
-                    int num = -1;
                     string resString = ResourceControl.LoadResString(28505, "需要编写客户端配置文件sysset.ini指定AutoUp服务");
                     string[] strArray = new string[1]
                     {
             targetVersion
                     };
-                    ErrorControl.EchoError(null, num, ResourceControl.GetErrMsg(resString, strArray), "");
+                    ErrorControl.EchoError(null, -1, ResourceControl.GetErrMsg(resString, strArray), "");
                 }
                 else
                 {
@@ -74,14 +73,13 @@ namespace PackUpdate
                         return;
                     if (failCount != 0)
                     {
-                        int num = -1;
                         string resString = ResourceControl.LoadResString(28510, "自动更新组件下载失败，错误代码：%s,错误原因：%s");
                         string[] strArray = new string[2]
                         {
               failCount.ToString(),
               failFiles
                         };
-                        ErrorControl.EchoError(null, num, ResourceControl.GetErrMsg(resString, strArray) + " " + ResourceControl.LoadResString(28512, "自动更新组件更新失败，需要客户端手工下载AutoUp.exe替换原有AutoUp.exe,然后启动AutoUp"), "");
+                        ErrorControl.EchoError(null, -1, ResourceControl.GetErrMsg(resString, strArray) + " " + ResourceControl.LoadResString(28512, "自动更新组件更新失败，需要客户端手工下载AutoUp.exe替换原有AutoUp.exe,然后启动AutoUp"), "");
                     }
                     else
                     {
@@ -116,8 +114,7 @@ namespace PackUpdate
             }
             catch (Exception ex)
             {
-                int num = -1;
-                ErrorControl.EchoError(null, num, ex.Message, "");
+                ErrorControl.EchoError(null, -1, ex.Message, "");
             }
             finally
             {
