@@ -102,15 +102,15 @@ namespace NfsSvrConfig
 			if (!string.IsNullOrEmpty(SettingsFile.GetLabel()))
 			{
 				this.CheckBoxMappings.Checked = true;
-				string[] array = SettingsFile.GetLabel().Split(new char[] { '|' });
-				this.GridMappings.RowCount = array.Length;
-				for (int i = 0; i < array.Length; i++)
+				string[] mappings = SettingsFile.GetLabel().Split(new char[] { '|' });
+				this.GridMappings.RowCount = mappings.Length;
+				for (int i = 0; i < mappings.Length; i++)
 				{
 					string first = "";
 					string second = "";
 					string third = "";
 					string fourth = "";
-					this.ParseMapping(array[i], ref first, ref second, ref third, ref fourth);
+					this.ParseMapping(mappings[i], ref first, ref second, ref third, ref fourth);
 					this.GridMappings.SetRow(i, new object[] { first, second, Lookup.Get(944), third, fourth });
 				}
 				// The loaded rows need the column 4 choices, which come from the entries text set
@@ -128,13 +128,13 @@ namespace NfsSvrConfig
 		/// </summary>
 		private void ParseMapping(string mapping, ref string first, ref string second, ref string third, ref string fourth)
 		{
-			string[] array = mapping.Split(new string[] { Lookup.Get(952) }, StringSplitOptions.None);
-			string[] array2 = array[0].Split(new char[] { ':' });
-			first = array2[0];
-			second = array2[1];
-			string[] array3 = array[1].Split(new char[] { ':' });
-			third = array3[0];
-			fourth = array3[1];
+			string[] halves = mapping.Split(new string[] { Lookup.Get(952) }, StringSplitOptions.None);
+			string[] firstHalf = halves[0].Split(new char[] { ':' });
+			first = firstHalf[0];
+			second = firstHalf[1];
+			string[] secondHalf = halves[1].Split(new char[] { ':' });
+			third = secondHalf[0];
+			fourth = secondHalf[1];
 		}
 
 		/// <summary>
