@@ -58,8 +58,7 @@ public class ResourceControl
         {
             str = LoadResString(ctrl.Tag.ToString());
         }
-        string str2;
-        switch ((str2 = ctrl.GetType().Name))
+        switch (ctrl.GetType().Name)
         {
             case "Label":
             case "Button":
