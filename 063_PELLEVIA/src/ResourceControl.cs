@@ -53,10 +53,10 @@ public class ResourceControl
 
     private static void LoadResStrings(Control ctrl)
     {
-        string str = "";
+        string resText = "";
         if (ctrl.Tag != null)
         {
-            str = LoadResString(ctrl.Tag.ToString());
+            resText = LoadResString(ctrl.Tag.ToString());
         }
         switch (ctrl.GetType().Name)
         {
@@ -67,9 +67,9 @@ public class ResourceControl
             case "ToolStripLabel":
             case "ToolStripStatusLabel":
             case "LinkLabel":
-                if (!string.IsNullOrEmpty(str))
+                if (!string.IsNullOrEmpty(resText))
                 {
-                    ctrl.Text = str;
+                    ctrl.Text = resText;
                 }
                 return;
 
@@ -97,9 +97,9 @@ public class ResourceControl
             case "ToolStripMenuItem":
             case "ToolStripDropDownButton":
             case "ToolStripSplitButton":
-                if (!string.IsNullOrEmpty(str))
+                if (!string.IsNullOrEmpty(resText))
                 {
-                    ctrl.Text = str;
+                    ctrl.Text = resText;
                 }
                 return;
 
@@ -113,10 +113,10 @@ public class ResourceControl
                 return;
             }
             case "TabPage":
-                if (!string.IsNullOrEmpty(str))
+                if (!string.IsNullOrEmpty(resText))
                 {
-                    ctrl.Text = str;
-                    ((TabPage)ctrl).ToolTipText = str;
+                    ctrl.Text = resText;
+                    ((TabPage)ctrl).ToolTipText = resText;
                 }
                 foreach (Control control3 in ctrl.Controls)
                 {
@@ -125,16 +125,16 @@ public class ResourceControl
                 return;
 
             case "ToolStripButton":
-                if (!string.IsNullOrEmpty(str))
+                if (!string.IsNullOrEmpty(resText))
                 {
-                    ctrl.Text = str;
+                    ctrl.Text = resText;
                 }
                 return;
 
             case "GroupBox":
-                if (!string.IsNullOrEmpty(str))
+                if (!string.IsNullOrEmpty(resText))
                 {
-                    ctrl.Text = str;
+                    ctrl.Text = resText;
                 }
                 foreach (Control control4 in ctrl.Controls)
                 {
@@ -175,14 +175,14 @@ public class ResourceControl
 
     private static void LoadResStrings(ToolStripItem tsi)
     {
-        string str = "";
+        string resText = "";
         if (tsi.Tag != null)
         {
-            str = LoadResString(tsi.Tag.ToString());
-            if (!string.IsNullOrEmpty(str))
+            resText = LoadResString(tsi.Tag.ToString());
+            if (!string.IsNullOrEmpty(resText))
             {
-                tsi.Text = str;
-                tsi.ToolTipText = str;
+                tsi.Text = resText;
+                tsi.ToolTipText = resText;
             }
         }
         if (tsi is ToolStripMenuItem)
