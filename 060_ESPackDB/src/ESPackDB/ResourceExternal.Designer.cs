@@ -73,33 +73,33 @@ namespace ESPackDB
 
         public static string ErrMsg(string msg, params string[] paras)
         {
-            int num;
-            string str2 = msg;
+            int i;
+            string text = msg;
             int startIndex = 0;
-            int num2 = paras.Length - 1;
-            for (num = 0; num <= num2; num++)
+            int lastIndex = paras.Length - 1;
+            for (i = 0; i <= lastIndex; i++)
             {
-                startIndex = str2.IndexOf('@');
+                startIndex = text.IndexOf('@');
                 if (startIndex >= 0)
                 {
-                    str2 = str2.Substring(0, startIndex) + "[" + paras[num] + "]" + str2.Substring(startIndex + 1);
+                    text = text.Substring(0, startIndex) + "[" + paras[i] + "]" + text.Substring(startIndex + 1);
                 }
             }
-            return str2;
+            return text;
 
         }
 
         public static string ErrMsg2(int errCode, params string[] paras)
         {
             string text = LoadResString("R" + errCode.ToString());
-            int num = 0;
-            int num3 = paras.Length - 1;
-            for (int i = 0; i <= num3; i++)
+            int startIndex = 0;
+            int lastIndex = paras.Length - 1;
+            for (int i = 0; i <= lastIndex; i++)
             {
-                num = text.IndexOf('@');
-                if (num >= 0)
+                startIndex = text.IndexOf('@');
+                if (startIndex >= 0)
                 {
-                    text = text.Substring(0, num) + paras[i] + text.Substring(num + 1);
+                    text = text.Substring(0, startIndex) + paras[i] + text.Substring(startIndex + 1);
                 }
             }
             return text;
