@@ -981,7 +981,7 @@ class SheetWriter
     /// </summary>
     internal void InsertCells(XmlElement p_shelll)
     {
-        XmlElement node, m_field, node2;
+        XmlElement sheetNode, m_field, cellNode;
         int m_fId, m_r1, m_c1, m_r2, m_c2, m_inf, m_merge;
         Dictionary<string, string> m_ADOtherInfMap;
         bool m_isSameValue;
@@ -992,8 +992,8 @@ class SheetWriter
         int xlId;
         for (int i = 0; i < p_shelll.ChildNodes.Count; i++)
         {
-            node = (XmlElement)p_shelll.ChildNodes[i];//sh
-            m_fId = int.Parse(node.GetAttribute("i"));
+            sheetNode = (XmlElement)p_shelll.ChildNodes[i];//sh
+            m_fId = int.Parse(sheetNode.GetAttribute("i"));
             // The indexer throws if PageSettingsTable has no entry for this sheet.
             m_ADOtherInfMap = this.m_implAD.PageSettingsTable[m_fId];
             if (m_ADOtherInfMap.ContainsKey(PrintSettings.SettingKeys[18]))
@@ -1019,39 +1019,39 @@ class SheetWriter
                     }
                 }
             }
-            for (int j = 0; j < node.ChildNodes.Count; j++)
+            for (int j = 0; j < sheetNode.ChildNodes.Count; j++)
             {
-                node2 = (XmlElement)node.ChildNodes[j];//r
-                m_r1 = int.Parse(node2.GetAttribute("r1"));
-                m_c1 = int.Parse(node2.GetAttribute("c1"));
-                if (node2.HasAttribute("r2"))
+                cellNode = (XmlElement)sheetNode.ChildNodes[j];//r
+                m_r1 = int.Parse(cellNode.GetAttribute("r1"));
+                m_c1 = int.Parse(cellNode.GetAttribute("c1"));
+                if (cellNode.HasAttribute("r2"))
                 {
-                    m_r2 = int.Parse(node2.GetAttribute("r2"));
+                    m_r2 = int.Parse(cellNode.GetAttribute("r2"));
                 }
                 else
                 {
                     // A missing r2 or c2 makes the cell a single-row or single-column range.
                     m_r2 = m_r1;
                 }
-                if (node2.HasAttribute("c2"))
+                if (cellNode.HasAttribute("c2"))
                 {
-                    m_c2 = int.Parse(node2.GetAttribute("c2"));
+                    m_c2 = int.Parse(cellNode.GetAttribute("c2"));
                 }
                 else
                 {
                     m_c2 = m_c1;
                 }
-                if (node2.HasAttribute("inf"))
+                if (cellNode.HasAttribute("inf"))
                 {
-                    m_inf = int.Parse(node2.GetAttribute("inf"));
+                    m_inf = int.Parse(cellNode.GetAttribute("inf"));
                 }
                 else
                 {
                     m_inf = 0;
                 }
-                if (node2.HasAttribute("xl"))
+                if (cellNode.HasAttribute("xl"))
                 {
-                    xlId = int.Parse(node2.GetAttribute("xl").Substring(2));
+                    xlId = int.Parse(cellNode.GetAttribute("xl").Substring(2));
                 }
                 else
                 {
@@ -1067,14 +1067,14 @@ class SheetWriter
                 {
                     m_v = "";
                     m_txt = "";
-                    if (node2.HasAttribute("v"))
+                    if (cellNode.HasAttribute("v"))
                     {
-                        m_v = node2.GetAttribute("v");
-                        m_txt = node2.GetAttribute("txt");
+                        m_v = cellNode.GetAttribute("v");
+                        m_txt = cellNode.GetAttribute("txt");
                     }
-                    else if (node2.HasChildNodes)
+                    else if (cellNode.HasChildNodes)
                     {
-                        m_field = (XmlElement)node2.SelectSingleNode("val");
+                        m_field = (XmlElement)cellNode.SelectSingleNode("val");
                         m_v = m_field.GetAttribute("v");
                         m_txt = m_field.InnerText;
                     }
