@@ -24,14 +24,13 @@ public class modClearFile
     private static int DeleteToRecycleBin(string str)
     {
         _SHFILEOPSTRUCT lpFileOp = new _SHFILEOPSTRUCT();
-        lpFileOp.wFunc = 3U;
+        lpFileOp.wFunc = FO_DELETE;
         // pFrom must be a double-null-terminated list; marshalling supplies one terminator and
         // this adds the other.
         lpFileOp.pFrom = str + "\0";
         lpFileOp.TargetPath = null;
-        // 80 is FOF_NOCONFIRMATION (16) plus FOF_ALLOWUNDO (64): no prompt, and the files go to
-        // the Recycle Bin.
-        lpFileOp.fFlags = 80;
+        // No prompt, and the files go to the Recycle Bin.
+        lpFileOp.fFlags = FOF_NOCONFIRMATION | FOF_ALLOWUNDO;
         // The result is returned but ClearFile ignores it, so a failed move is not reported.
         return SHFileOperation(lpFileOp);
     }
