@@ -233,7 +233,7 @@ internal class PageRenderer
                 }
                 if ((ies_RS.get_fieldsInt("size", 0) == 0))
                 {
-                    emSize = 10;
+                    emSize = PrintSettings.DefaultFontSize;
                 }
                 else
                 {

@@ -674,7 +674,7 @@ class SheetWriter
         {
             node = (XmlElement)p_shelll.ChildNodes[i];
             name = this.m_implAD.FontName;
-            sizei = 10;
+            sizei = PrintSettings.DefaultFontSize;
             style = "";
             clr = PrintSettings.ColorToInt(Color.FromName("black"));
             if (node.HasAttribute("name"))
