@@ -35,10 +35,9 @@ public class ResourceControl
 			// null and leave the caption unchanged.
 			text = ResourceControl.LoadResString(o.Tag.ToString(), "") ?? "";
 		}
-		string key;
 		// Dispatch is on the exact runtime type name, so subclasses of these controls fall to
 		// default and are left untouched.
-		switch (key = o.GetType().Name)
+		switch (o.GetType().Name)
 		{
 		case "ToolStripMenuItem":
 		case "MenuStrip":
