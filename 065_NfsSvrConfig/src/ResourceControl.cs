@@ -65,9 +65,9 @@ public class ResourceControl
 		case "TabControl":
 		{
 			TabControl tabControl = (TabControl)o;
-			foreach (object obj in tabControl.TabPages)
+			foreach (object page in tabControl.TabPages)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj);
+				ResourceControl.ApplyLocalizedText((Control)page);
 			}
 			return;
 		}
@@ -78,9 +78,9 @@ public class ResourceControl
 				o.Text = text;
 				((TabPage)o).ToolTipText = text;
 			}
-			foreach (object obj2 in o.Controls)
+			foreach (object child in o.Controls)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj2);
+				ResourceControl.ApplyLocalizedText((Control)child);
 			}
 			return;
 		case "RadioButton":
@@ -97,33 +97,33 @@ public class ResourceControl
 			{
 				o.Text = text;
 			}
-			foreach (object obj3 in ((ListView)o).Controls)
+			foreach (object child in ((ListView)o).Controls)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj3);
+				ResourceControl.ApplyLocalizedText((Control)child);
 			}
 			return;
 		case "Panel":
 		case "FlowLayoutPanel":
 		case "TableLayoutPanel":
-			foreach (object obj4 in ((Panel)o).Controls)
+			foreach (object child in ((Panel)o).Controls)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj4);
+				ResourceControl.ApplyLocalizedText((Control)child);
 			}
 			return;
 		case "SplitContainer":
-			foreach (object obj5 in ((SplitContainer)o).Panel1.Controls)
+			foreach (object child in ((SplitContainer)o).Panel1.Controls)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj5);
+				ResourceControl.ApplyLocalizedText((Control)child);
 			}
-			foreach (object obj6 in ((SplitContainer)o).Panel2.Controls)
+			foreach (object child in ((SplitContainer)o).Panel2.Controls)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj6);
+				ResourceControl.ApplyLocalizedText((Control)child);
 			}
 			return;
 		case "PictureBox":
-			foreach (object obj7 in ((PictureBox)o).Controls)
+			foreach (object child in ((PictureBox)o).Controls)
 			{
-				ResourceControl.ApplyLocalizedText((Control)obj7);
+				ResourceControl.ApplyLocalizedText((Control)child);
 			}
 			return;
 		default:
@@ -137,9 +137,9 @@ public class ResourceControl
 		{
 			return defaultText;
 		}
-		int num = 0;
+		int number = 0;
 		// Numeric tags map to numbered entries, e.g. tag "12" looks up "STR_12".
-		if (int.TryParse(name, out num))
+		if (int.TryParse(name, out number))
 		{
 			name = "STR_" + name;
 		}
