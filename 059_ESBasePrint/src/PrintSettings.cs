@@ -229,8 +229,7 @@ internal class PrintSettings
 	/// </summary>
 	internal static string FormatHeaderText(int mode, string text)
 	{
-		int num = mode;
-		switch (num)
+		switch (mode)
 		{
 		case 0:
 			return text;
