@@ -554,10 +554,10 @@ internal class PageRenderer
             result.SheetId = ies_RS.get_fieldsInt("sh", 0);
         }
         System.Drawing.Printing.PaperSize paperSize = Settings.GetPaperSize(result.SheetId);
-        bool flag = Settings.IsLandscape(result.SheetId);
+        bool isLandscape = Settings.IsLandscape(result.SheetId);
         // In landscape the paper's width and height are swapped.
-        result.Height = (flag ? paperSize.Width : paperSize.Height);
-        result.Width = (flag ? paperSize.Height : paperSize.Width);
+        result.Height = (isLandscape ? paperSize.Width : paperSize.Height);
+        result.Width = (isLandscape ? paperSize.Height : paperSize.Width);
         return result;
     }
 }
