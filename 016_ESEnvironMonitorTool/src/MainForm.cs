@@ -726,14 +726,14 @@ public partial class MainForm : Form
 
         //计算需要修复的总数
         int tcn = 0;
-        bool flag;
+        bool passed;
 
         // Only grid rows are counted, so repair-all covers just the results visible under the
         // current filter.
         for (int i = 0; i < grd.RowCount; i++)
         {
-            flag = (int.Parse(GetText(i, (int)CESEnum_gh.State)) == 1);
-            if (flag)
+            passed = (int.Parse(GetText(i, (int)CESEnum_gh.State)) == 1);
+            if (passed)
             {
                 continue;
             }
@@ -761,8 +761,8 @@ public partial class MainForm : Form
         // rows.
         for (int i = 0; i < grd.RowCount; i++)
         {
-            flag = (int.Parse(GetText(i, (int)CESEnum_gh.State)) == 1);
-            if (flag)
+            passed = (int.Parse(GetText(i, (int)CESEnum_gh.State)) == 1);
+            if (passed)
             {
                 continue;
             }
