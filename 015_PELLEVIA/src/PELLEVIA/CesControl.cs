@@ -40,15 +40,15 @@ namespace PELLEVIA
         /// <returns></returns>
         public static bool Setting( ref bool showDeptChange, bool callAfterLogin )
         {
-            bool flag = false;
+            bool confirmed = false;
 
             frmPub_Setting frmSetting = new frmPub_Setting();
             // Returns true only when the settings dialog closes with OK; showDeptChange is written
             // back by the dialog.
             if( frmSetting.ShowAndReturn( ref showDeptChange, callAfterLogin ) == DialogResult.OK ) {
-                flag = true;
+                confirmed = true;
             }
-            return flag;
+            return confirmed;
         }
 
         #endregion
