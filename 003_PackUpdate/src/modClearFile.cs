@@ -38,31 +38,31 @@ public class modClearFile
     [MethodImpl(MethodImplOptions.NoInlining)]
     public static void ClearFile()
     {
-        string str = modFileSystem.SysDirectory();
-        int num = 0;
+        string sysDir = modFileSystem.SysDirectory();
+        int foundCount = 0;
         checked
         {
-            if (File.Exists(str + "\\freebl3.dll"))
-                ++num;
-            if (File.Exists(str + "\\mozcrt19.dll"))
-                ++num;
-            if (File.Exists(str + "\\nss3.dll"))
-                ++num;
-            if (File.Exists(str + "\\nssckbi.dll"))
-                ++num;
-            if (File.Exists(str + "\\nssdbm3.dll"))
-                ++num;
-            if (File.Exists(str + "\\softokn3.dll"))
-                ++num;
+            if (File.Exists(sysDir + "\\freebl3.dll"))
+                ++foundCount;
+            if (File.Exists(sysDir + "\\mozcrt19.dll"))
+                ++foundCount;
+            if (File.Exists(sysDir + "\\nss3.dll"))
+                ++foundCount;
+            if (File.Exists(sysDir + "\\nssckbi.dll"))
+                ++foundCount;
+            if (File.Exists(sysDir + "\\nssdbm3.dll"))
+                ++foundCount;
+            if (File.Exists(sysDir + "\\softokn3.dll"))
+                ++foundCount;
             // Fewer than six found means no file is deleted, not even those present.
-            if (num < 6)
+            if (foundCount < 6)
                 return;
-            modClearFile.DeleteToRecycleBin(str + "\\freebl3.dll");
-            modClearFile.DeleteToRecycleBin(str + "\\mozcrt19.dll");
-            modClearFile.DeleteToRecycleBin(str + "\\nss3.dll");
-            modClearFile.DeleteToRecycleBin(str + "\\nssckbi.dll");
-            modClearFile.DeleteToRecycleBin(str + "\\nssdbm3.dll");
-            modClearFile.DeleteToRecycleBin(str + "\\softokn3.dll");
+            modClearFile.DeleteToRecycleBin(sysDir + "\\freebl3.dll");
+            modClearFile.DeleteToRecycleBin(sysDir + "\\mozcrt19.dll");
+            modClearFile.DeleteToRecycleBin(sysDir + "\\nss3.dll");
+            modClearFile.DeleteToRecycleBin(sysDir + "\\nssckbi.dll");
+            modClearFile.DeleteToRecycleBin(sysDir + "\\nssdbm3.dll");
+            modClearFile.DeleteToRecycleBin(sysDir + "\\softokn3.dll");
         }
     }
 
