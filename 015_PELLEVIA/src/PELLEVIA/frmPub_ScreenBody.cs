@@ -16,7 +16,7 @@ namespace PELLEVIA
     {
         private Graphics g = null;
         private Pen p = null;
-        private bool flag = false;
+        private bool dragging = false;
         private Image bitmap = null;
 
         private Rectangle rectangle = new Rectangle();
@@ -124,7 +124,7 @@ namespace PELLEVIA
             p = new Pen( Brushes.Black );
             p.DashStyle = DashStyle.DashDot;
             this.BackgroundImage = this.bitmap;
-            this.flag = false;
+            this.dragging = false;
             rectangle = new Rectangle();
             this.IsSelectRectangle = false;
             this.IsSelectHandler = false;
@@ -217,7 +217,7 @@ namespace PELLEVIA
         private void frmPub_ScreenBody_MouseDown( object sender, MouseEventArgs e )
         {
             if( e.Button == MouseButtons.Left ) {
-                this.flag = true;
+                this.dragging = true;
                 // A left press outside the current rectangle throws away the selection and
                 // repaints the plain image, so the press starts a new rectangle.
                 if( !rectangle.Contains( e.X, e.Y ) ) {
@@ -262,7 +262,7 @@ namespace PELLEVIA
         private void frmPub_ScreenBody_MouseUp( object sender, MouseEventArgs e )
         {
             if( e.Button == MouseButtons.Left ) {
-                this.flag = false;
+                this.dragging = false;
                 // Releasing the left button always marks the selection as made, even after a click
                 // without any drag.
                 this.IsSelectRectangle = true;
@@ -277,7 +277,7 @@ namespace PELLEVIA
             try {
                 //未选中截屏范围
                 if( !this.IsSelectRectangle ) {
-                    if( this.flag ) {
+                    if( this.dragging ) {
                         // Each frame draws on a fresh clone of the base image, so earlier outlines
                         // never accumulate; the clone is disposed after it is painted.
                         Image image = this.DrawMove( (System.Drawing.Image)this.bitmap.Clone(), e.X, e.Y );
@@ -287,7 +287,7 @@ namespace PELLEVIA
                 }//已选中截屏范围，进行移动操作
                 else {
                     if( rectangle.Contains( e.X, e.Y ) ) {
-                        if( this.flag && !this.IsSelectHandler ) {
+                        if( this.dragging && !this.IsSelectHandler ) {
                             // Moves by the mouse delta since the last event, e.g. m_x 100 and e.X
                             // 110 shift the rectangle right by 10.
                             rectangle.X = rectangle.X + e.X - m_x;
@@ -296,13 +296,13 @@ namespace PELLEVIA
                             m_y = e.Y;
                             this.DrawMoveRelease( (System.Drawing.Image)this.bitmap.Clone(), rectangle );
                         }
-                        if( !this.flag ) {
+                        if( !this.dragging ) {
                             this.Cursor = Cursors.NoMove2D;
                         }
                     } else {
                         this.Cursor = Cursors.Cross;
                     }
-                    if( this.IsSelectHandler && this.flag ) {
+                    if( this.IsSelectHandler && this.dragging ) {
                         // Only handler numbers 6, 7 and 8 resize; any other grabbed handler number
                         // does nothing here.
                         switch( this.handlernum ) {
