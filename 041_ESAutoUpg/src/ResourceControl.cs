@@ -21,10 +21,10 @@ public class ResourceControl
             Form oFrm = (Form)frm;
             if (isForm && oFrm.Tag != null)
             {
-                string str = LoadResString(oFrm.Tag.ToString());
-                if (str != "")
+                string resText = LoadResString(oFrm.Tag.ToString());
+                if (resText != "")
                 {
-                    oFrm.Text = str;
+                    oFrm.Text = resText;
                 }
             }
 
@@ -59,10 +59,10 @@ public class ResourceControl
     /// </summary>
     private static void ShowRes(Control ctl)
     {
-        string str = "";
+        string resText = "";
         if (ctl.Tag != null)
         {
-            str = LoadResString(ctl.Tag.ToString());
+            resText = LoadResString(ctl.Tag.ToString());
         }
 
         string sType = ctl.GetType().Name;
@@ -86,8 +86,8 @@ public class ResourceControl
             case "ToolStripLabel":
             case "ToolStripStatusLabel":
             case "LinkLabel":
-                if (!string.IsNullOrEmpty(str))
-                    ctl.Text = str;
+                if (!string.IsNullOrEmpty(resText))
+                    ctl.Text = resText;
                 return;
             case "MenuStrip":
             case "ToolStrip":
@@ -101,8 +101,8 @@ public class ResourceControl
             case "ToolStripMenuItem":
             case "ToolStripDropDownButton":
             case "ToolStripSplitButton":
-                if (!string.IsNullOrEmpty(str))
-                    ctl.Text = str;
+                if (!string.IsNullOrEmpty(resText))
+                    ctl.Text = resText;
                 return;
             case "TabControl":
                 TabControl tabCtl = ctl as TabControl;
@@ -112,10 +112,10 @@ public class ResourceControl
                 }
                 return;
             case "TabPage":
-                if (!string.IsNullOrEmpty(str))
+                if (!string.IsNullOrEmpty(resText))
                 {
-                    ctl.Text = str;
-                    ((TabPage)ctl).ToolTipText = str;
+                    ctl.Text = resText;
+                    ((TabPage)ctl).ToolTipText = resText;
                 }
                 foreach (Control childCtl in ctl.Controls)
                 {
@@ -123,12 +123,12 @@ public class ResourceControl
                 }
                 return;
             case "ToolStripButton":
-                if (!string.IsNullOrEmpty(str))
-                    ctl.Text = str;
+                if (!string.IsNullOrEmpty(resText))
+                    ctl.Text = resText;
                 return;
             case "GroupBox":
-                if (!string.IsNullOrEmpty(str))
-                    ctl.Text = str;
+                if (!string.IsNullOrEmpty(resText))
+                    ctl.Text = resText;
                 foreach (Control childCtl in ctl.Controls)
                 {
                     ShowRes(childCtl);
@@ -170,15 +170,15 @@ public class ResourceControl
     /// </summary>
     private static void ShowRes(ToolStripItem item)
     {
-        string str = "";
+        string resText = "";
         if (item.Tag != null)
         {
-            str = LoadResString(item.Tag.ToString());
-            if (!string.IsNullOrEmpty(str))
+            resText = LoadResString(item.Tag.ToString());
+            if (!string.IsNullOrEmpty(resText))
             {
-                item.Text = str;
+                item.Text = resText;
 
-                item.ToolTipText = str;
+                item.ToolTipText = resText;
             }
 
 
