@@ -363,7 +363,7 @@ public class modInitDBFunc
 	public static void ExecDbScripts_(IDBM20 dbm, string dbName, string iniFileName, string dbUid, string dbPwd, bool passErr = false)
 	{
 		modMain.showMsg(ResourceControl.GetErrMsg(ResourceControl.LoadResString(41201, "初始化数据库 @ ......"), dbName));
-		string str;
+		string iniDir;
         string line;
 		string iniStr = "";
 		int fileCount = 0;
@@ -380,12 +380,12 @@ public class modInitDBFunc
 		}
 		reader.Close();
 		string fullPath = System.IO.Path.GetFullPath(iniFileName);
-		str = System.IO.Path.GetDirectoryName(fullPath);
-		Console.WriteLine(str);
+		iniDir = System.IO.Path.GetDirectoryName(fullPath);
+		Console.WriteLine(iniDir);
 		if (fileCount > 0)
 		{
             string errMsg = "";
-			ExecDbScripts_1_(dbm, dbName, dbUid, dbPwd, iniStr, ref errMsg, str);
+			ExecDbScripts_1_(dbm, dbName, dbUid, dbPwd, iniStr, ref errMsg, iniDir);
             if (!passErr && !string.IsNullOrEmpty(errMsg))
             {
                 throw new Exception(errMsg);
@@ -401,50 +401,50 @@ public class modInitDBFunc
 	/// </summary>
 	public static void ExecDbScripts_1_(IDBM20 dbm, string dbName, string dbUid, string dbPwd, string fileNames, ref string errMsg, string scriptPath = "")
 	{
-		string str = "";
+		string scriptName = "";
 		try
 		{
 			if (string.IsNullOrEmpty(fileNames))
 			{
 				return;
 			}
-			string str3;
+			string scriptDir;
 			if (!string.IsNullOrEmpty(scriptPath))
 			{
-				str3 = scriptPath;
+				scriptDir = scriptPath;
 			}
 			else
 			{
-				str3 = StartupPath();
+				scriptDir = StartupPath();
 			}
 			if (dbm.dba.DBMSType == DBMSTypes.Kingbase)
 			{
-				str3 += Path.DirectorySeparatorChar + "KingbaseES";
+				scriptDir += Path.DirectorySeparatorChar + "KingbaseES";
 			}
 			else if (dbm.dba.DBMSType == DBMSTypes.DaMeng)
 			{
-				str3 += Path.DirectorySeparatorChar + "DM";
+				scriptDir += Path.DirectorySeparatorChar + "DM";
 			}
 			else if (dbm.dba.DBMSType == DBMSTypes.MicrosoftSQLServer)
 			{
-				str3 += Path.DirectorySeparatorChar + "MsSql";
+				scriptDir += Path.DirectorySeparatorChar + "MsSql";
 			}
 			else if (dbm.dba.DBMSType == DBMSTypes.OpenGauss)
 			{
-				str3 += Path.DirectorySeparatorChar + "openGauss";
+				scriptDir += Path.DirectorySeparatorChar + "openGauss";
 			}
 
-			foreach (string str5 in fileNames.Split(new char[] { ',' }))
+			foreach (string name in fileNames.Split(new char[] { ',' }))
 			{
-				str = str5;
-				string scriptFile = str3 + Path.DirectorySeparatorChar + str + ".sql";
+				scriptName = name;
+				string scriptFile = scriptDir + Path.DirectorySeparatorChar + scriptName + ".sql";
 
 				dbm.ExecScriptFile(dbName, scriptFile, dbUid, dbPwd);
 			}
 		}
 		catch (Exception ex)
 		{
-			errMsg = "error in executing " + str + ": " + ex.Message;
+			errMsg = "error in executing " + scriptName + ": " + ex.Message;
 		}
 	}
 
