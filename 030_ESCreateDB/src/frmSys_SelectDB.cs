@@ -1344,19 +1344,19 @@ public partial class frmSys_SelectDB : baseForm
     /// </summary>
     private bool SelectKeepDB(ref bool keepDb, ref bool backupDb, ref string bakPath, bool dbServerIsLocal = false)
     {
-        string text;
+        string suggestedBakPath;
 
         if (dbServerIsLocal)
         {
-            text = m_sDBPath + @"\bak";
+            suggestedBakPath = m_sDBPath + @"\bak";
         }
         else
         {
-            text = m_sDBPath;
+            suggestedBakPath = m_sDBPath;
         }
 
         frmSys_DBChoice form = new frmSys_DBChoice();
-        if (form.ShowAndReturn(text, m_iDBType, ref keepDb, ref backupDb, ref bakPath) == DialogResult.OK)
+        if (form.ShowAndReturn(suggestedBakPath, m_iDBType, ref keepDb, ref backupDb, ref bakPath) == DialogResult.OK)
         {
             return true;
         }
