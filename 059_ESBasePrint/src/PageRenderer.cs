@@ -271,17 +271,17 @@ internal class PageRenderer
                 // The stored style number is cast straight to DashStyle, so it must hold a valid
                 // DashStyle value.
                 style.Dash = (System.Drawing.Drawing2D.DashStyle)iESRecordset.get_fieldsInt("style", 0);
-                string[] array;
+                string[] compoundParts;
                 if ((!string.IsNullOrEmpty(iESRecordset.get_fieldsText("compoundarray"))))
                 {
                     // Exactly four space-separated numbers are read; fewer throw.
-                    array = iESRecordset.get_fieldsText("compoundarray").Split(' ');
+                    compoundParts = iESRecordset.get_fieldsText("compoundarray").Split(' ');
                     style.Pattern = new float[]
                     {
-                            float.Parse(array[0]), 
-                            float.Parse(array[1]), 
-                            float.Parse(array[2]), 
-                            float.Parse(array[3])
+                            float.Parse(compoundParts[0]), 
+                            float.Parse(compoundParts[1]), 
+                            float.Parse(compoundParts[2]), 
+                            float.Parse(compoundParts[3])
                     };
                 }
                 style.Width = (float)iESRecordset.get_fieldsInt("width", 0);
@@ -420,8 +420,8 @@ internal class PageRenderer
         };
         // The style's border field must hold four border ids in the order left, right, top,
         // bottom.
-        string[] array = format.Text.Split(separator);
-        if (array.Length < 4)
+        string[] borderIds = format.Text.Split(separator);
+        if (borderIds.Length < 4)
         {
             return false;
         }
@@ -429,7 +429,7 @@ internal class PageRenderer
         LineStyle leftBorder;
         LineStyle bottomBorder;
         LineStyle rightBorder;
-        if ((!LoadBorder(int.Parse(array[0]), out leftBorder)) || (!LoadBorder(int.Parse(array[1]), out rightBorder)) || (!LoadBorder(int.Parse(array[2]), out topBorder)) || (!LoadBorder(int.Parse(array[3]), out bottomBorder)))
+        if ((!LoadBorder(int.Parse(borderIds[0]), out leftBorder)) || (!LoadBorder(int.Parse(borderIds[1]), out rightBorder)) || (!LoadBorder(int.Parse(borderIds[2]), out topBorder)) || (!LoadBorder(int.Parse(borderIds[3]), out bottomBorder)))
         {
             return false;
         }

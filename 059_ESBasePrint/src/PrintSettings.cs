@@ -158,17 +158,17 @@ internal class PrintSettings
 		{
 			return "";
 		}
-		string[] array = value.Split(new char[]
+		string[] parts = value.Split(new char[]
 			{
 				' '
 			});
-		if (array.Length < 4)
+		if (parts.Length < 4)
 		{
 			return "";
 		}
 		// Reorders space-separated parts: "a b c d" becomes "c a db", with no space between the
 		// fourth and second parts; fewer than four parts gives "".
-		return array[2] + " " + array[0] + " " + array[3] + array[1];
+		return parts[2] + " " + parts[0] + " " + parts[3] + parts[1];
 	}
 
 	internal static void ParseAlignment(string value, ref StringAlignment horizontal, ref StringAlignment vertical, ref int indent)
@@ -180,11 +180,11 @@ internal class PrintSettings
 			vertical = StringAlignment.Center;
 			return;
 		}
-		string[] array = value.Split(new char[]
+		string[] parts = value.Split(new char[]
 			{
 				','
 			});
-		switch (array[0])
+		switch (parts[0])
 		{
 		case "left":
 			horizontal = StringAlignment.Near;
@@ -200,7 +200,7 @@ internal class PrintSettings
 			break;
 		}
 		// A value without a comma throws here, because the second part is read unconditionally.
-		switch (array[1])
+		switch (parts[1])
 		{
 		case "top":
 			vertical = StringAlignment.Near;
@@ -217,9 +217,9 @@ internal class PrintSettings
 		}
 		// The indent changes only when a fourth integer part is present; otherwise the caller's
 		// value is kept.
-		if (array.Length >= 4 && PrintSettings.IsInteger(array[3]))
+		if (parts.Length >= 4 && PrintSettings.IsInteger(parts[3]))
 		{
-			indent = int.Parse(array[3]);
+			indent = int.Parse(parts[3]);
 		}
 	}
 
