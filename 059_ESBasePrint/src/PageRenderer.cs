@@ -433,8 +433,7 @@ internal class PageRenderer
         {
             return false;
         }
-        string text = rs.get_fieldsText("txt", "");
-        cell.text = text;
+        cell.text = rs.get_fieldsText("txt", "");
         // CellFormat's ForeColor holds the background and BackColor the text colour (see
         // LoadStyle), so the crossing here is deliberate.
         cell.backColor = format.ForeColor;
