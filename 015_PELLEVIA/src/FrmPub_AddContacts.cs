@@ -85,26 +85,26 @@ internal static class StringResources
         return GetResource("R" + rid.ToString(), def);
     }
 
-    public static string FormatBracketedResource(int rid, params string[] t1)
+    public static string FormatBracketedResource(int rid, params string[] args)
     {
         string text = GetResource("R" + rid.ToString(), "");
-        text = FormatBracketedText(text, t1);
+        text = FormatBracketedText(text, args);
         return text;
     }
 
-    public static string FormatBracketedText(string rid, params string[] t1)
+    public static string FormatBracketedText(string template, params string[] args)
     {
-        string text = rid;
+        string text = template;
         int pos = 0;
         // Each argument fills the first '@' still left, in order: "Add @ to @" with ("a","b")
         // gives "Add [a] to [b]". Extra arguments are dropped. The search starts again at the
         // beginning each time, so an '@' inside an inserted value is taken by the next argument.
-        for (int i = 0; i < t1.Length; i++)
+        for (int i = 0; i < args.Length; i++)
         {
             pos = text.IndexOf('@');
             if (pos >= 0)
             {
-                text = string.Concat(new string[] { text.Substring(0, pos), "[", t1[i], "]", text.Substring(pos + 1) });
+                text = string.Concat(new string[] { text.Substring(0, pos), "[", args[i], "]", text.Substring(pos + 1) });
             }
         }
         return text;
@@ -114,16 +114,16 @@ internal static class StringResources
     /// Same filling as FormatBracketedText but without brackets. A missing id yields "Undefined
     /// Resource R&lt;id&gt;", because no default is passed.
     /// </summary>
-    public static string FillResourceById(int rid, params string[] t1)
+    public static string FillResourceById(int rid, params string[] args)
     {
         string text = GetResource("R" + rid.ToString(), "");
         int pos = 0;
-        for (int i = 0; i < t1.Length; i++)
+        for (int i = 0; i < args.Length; i++)
         {
             pos = text.IndexOf('@');
             if (pos >= 0)
             {
-                text = text.Substring(0, pos) + t1[i] + text.Substring(pos + 1);
+                text = text.Substring(0, pos) + args[i] + text.Substring(pos + 1);
             }
         }
         return text;
