@@ -384,9 +384,9 @@ namespace PELLEVIA
 			{
 				if (treeNode.Nodes.Count == 0)
 				{
-					foreach (string str in userIds)
+					foreach (string userId in userIds)
 					{
-						if (treeNode.Name.EndsWith("-U-" + str))
+						if (treeNode.Name.EndsWith("-U-" + userId))
 						{
 							if (online)
 							{

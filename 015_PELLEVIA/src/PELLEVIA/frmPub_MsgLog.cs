@@ -80,17 +80,17 @@ namespace PELLEVIA
     [MethodImpl(MethodImplOptions.NoInlining)]
     private void LoadGrp()
     {
-      foreach (string str in Global.g_frmMain.ContactGrp)
+      foreach (string grpName in Global.g_frmMain.ContactGrp)
       {
-        this.tvUsers.AddNode("G" + str, str, "", "2", "", false, false, false, new Color());
+        this.tvUsers.AddNode("G" + grpName, grpName, "", "2", "", false, false, false, new Color());
         foreach (ImUserContact imUserContact in Global.g_frmMain.ContactsUsersIm)
         {
           // A contact appears under every group whose name matches its GrpName. Contacts with no
           // group are skipped here.
-          if (!string.IsNullOrEmpty(imUserContact.GrpName) && imUserContact.GrpName == str)
+          if (!string.IsNullOrEmpty(imUserContact.GrpName) && imUserContact.GrpName == grpName)
           {
             ESUser esUser = Global.g_frmMain.ContactUsers.ItemById(imUserContact.ContactId);
-            this.tvUsers.AddNode("U" + imUserContact.ContactId, string.IsNullOrEmpty(esUser.DispName) ? esUser.Name : esUser.DispName, "G" + str, "3", "", false, false, false, new Color());
+            this.tvUsers.AddNode("U" + imUserContact.ContactId, string.IsNullOrEmpty(esUser.DispName) ? esUser.Name : esUser.DispName, "G" + grpName, "3", "", false, false, false, new Color());
           }
         }
       }
@@ -146,8 +146,8 @@ namespace PELLEVIA
     [MethodImpl(MethodImplOptions.NoInlining)]
     private void mnuClear_Click(object sender, EventArgs e)
     {
-      string text = this.tvUsers.SelectedNode.Text;
-      if (MessageBox.Show(ResourceControl.GetErrMsg(ResourceControl.LoadResString(30587), text), ResourceControl.LoadResString(30619), MessageBoxButtons.YesNo, MessageBoxIcon.Question) != DialogResult.Yes)
+      string nodeText = this.tvUsers.SelectedNode.Text;
+      if (MessageBox.Show(ResourceControl.GetErrMsg(ResourceControl.LoadResString(30587), nodeText), ResourceControl.LoadResString(30619), MessageBoxButtons.YesNo, MessageBoxIcon.Question) != DialogResult.Yes)
         return;
       int uid = this.GetUid(this.tvUsers.SelectedNode.Name);
       ESUser esUser = Global.g_frmMain.ContactUsers.ItemById(uid);

@@ -445,9 +445,9 @@ namespace PELLEVIA
             // skipped.
             List<string> userlist = modXmlSetting.GetRecent(Global.g_connState.server, Global.g_imUser.ImId);
             ESUser eu_s;
-            foreach (string str in userlist)
+            foreach (string recentEntry in userlist)
             {
-                eu_s = m_users.ItemById(int.Parse(str.Split('@')[0]));
+                eu_s = m_users.ItemById(int.Parse(recentEntry.Split('@')[0]));
                 if (eu_s != null)
                 {
                     if (ShowOnlineContact(eu_s.Id))
