@@ -163,10 +163,9 @@ namespace PELLEVIA
         /// <summary>
         /// 本机程序开机自启动目标目录
         /// </summary>
-        private string AppStartupFolder
+        private string AppExecutablePath
         {
-            // Despite its name this is the full path of the running executable, used as the
-            // shortcut target and as the match key.
+            // Used as the shortcut target and as the match key.
             get { return Process.GetCurrentProcess().MainModule.FileName; }
         }
 
@@ -177,7 +176,7 @@ namespace PELLEVIA
         {
             if (auto)
             {
-                List<string> _lnks = GetAutoStartAppPaths(this.StartupFolder, this.AppStartupFolder);
+                List<string> _lnks = GetAutoStartAppPaths(this.StartupFolder, this.AppExecutablePath);
                 // With exactly one match nothing is done; a shortcut is created only when none
                 // exists.
                 if (_lnks.Count >= 2)
@@ -194,14 +193,14 @@ namespace PELLEVIA
                 else if (_lnks.Count < 1)
                 {
                     //如果没有设置 创建
-                    CreateShortCut(this.StartupFolder, "AutoStartApp", this.AppStartupFolder, "AutoStart");
+                    CreateShortCut(this.StartupFolder, "AutoStartApp", this.AppExecutablePath, "AutoStart");
                 }
             }
             else
             {
                 //取消自启动设置 
                 ///启动目录中图标的目标路径为自启动程序(本程序) 的 路径都删除
-                List<string> _lnks = GetAutoStartAppPaths(this.StartupFolder, this.AppStartupFolder);
+                List<string> _lnks = GetAutoStartAppPaths(this.StartupFolder, this.AppExecutablePath);
                 if (_lnks.Count > 0)
                 {
                     for (int i = 0; i < _lnks.Count; i++)
