@@ -219,9 +219,9 @@ internal static class CaxRegistry
         char[] chars = new char[] { ',' };
         string[] strs = abt.Split(chars);
         // appType outside 1..3 throws IndexOutOfRangeException.
-        string s2 = strs[appType - 1];
+        string appName = strs[appType - 1];
         // Empty when the key or value is missing, which BuildProductsXml treats as no default.
-        return RegistryReader.GetRegistryValue(Microsoft.Win32.Registry.CurrentUser, @"SOFTWARE\cynoren\cadserver\CaxVer", s2);
+        return RegistryReader.GetRegistryValue(Microsoft.Win32.Registry.CurrentUser, @"SOFTWARE\cynoren\cadserver\CaxVer", appName);
     }
 
     /// <summary>
