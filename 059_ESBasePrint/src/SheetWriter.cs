@@ -1257,9 +1257,9 @@ class SheetWriter
                         r2 = (XmlElement)rs1.Item(i);
                         newX = int.Parse(((XmlElement)r2.ParentNode).GetAttribute("x"));
                         newY = int.Parse(((XmlElement)r2.ParentNode).GetAttribute("y"));
-                        string m_v1 = r2.GetAttribute("v");
-                        string m_1 = r2.GetAttribute("txt");//取出文本属性
-                        this.insertCellValueXml2DBBindParams(m_v1, m_1, fid, p_sh, newX - 1, newY, ref p_paramsHc, p_sql);
+                        string m_v = r2.GetAttribute("v");
+                        string m_txt = r2.GetAttribute("txt");//取出文本属性
+                        this.insertCellValueXml2DBBindParams(m_v, m_txt, fid, p_sh, newX - 1, newY, ref p_paramsHc, p_sql);
                     }
                 }
                 else if (m_tDataType == 1)
@@ -1270,9 +1270,9 @@ class SheetWriter
                         r2 = (XmlElement)rs1.Item(i);
                         newX = int.Parse(((XmlElement)r2.ParentNode).GetAttribute("x"));
                         newY = int.Parse(((XmlElement)r2.ParentNode).GetAttribute("y"));
-                        string m_v1 = r2.GetAttribute("v");
-                        string m_1 = r2.GetAttribute("txt");//取出文本属性
-                        this.insertCellValueXml2DBBindParams(m_v1, m_1, fid, p_sh, newX, newY - 1, ref p_paramsHc, p_sql);
+                        string m_v = r2.GetAttribute("v");
+                        string m_txt = r2.GetAttribute("txt");//取出文本属性
+                        this.insertCellValueXml2DBBindParams(m_v, m_txt, fid, p_sh, newX, newY - 1, ref p_paramsHc, p_sql);
                     }
 
                 }
@@ -1284,9 +1284,9 @@ class SheetWriter
                         r2 = (XmlElement)rs1.Item(i);
                         newX = int.Parse(((XmlElement)r2.ParentNode).GetAttribute("x"));
                         newY = int.Parse(((XmlElement)r2.ParentNode).GetAttribute("y"));
-                        string m_v1 = r2.GetAttribute("v");
-                        string m_1 = r2.GetAttribute("txt");//取出文本属性
-                        this.insertCellValueXml2DBBindParams(m_v1, m_1, fid, p_sh, newX, newY, ref p_paramsHc, p_sql);
+                        string m_v = r2.GetAttribute("v");
+                        string m_txt = r2.GetAttribute("txt");//取出文本属性
+                        this.insertCellValueXml2DBBindParams(m_v, m_txt, fid, p_sh, newX, newY, ref p_paramsHc, p_sql);
                     }
 
 
