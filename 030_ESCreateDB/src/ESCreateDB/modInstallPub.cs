@@ -86,10 +86,10 @@ namespace ESCreateDB
                 return false;
 
             }
-            long l1 = 0;
-            long l2 = 0;
-            long l3 = 0;
-            long l4 = 0;
+            long hasDigit = 0;
+            long hasUpper = 0;
+            long hasLower = 0;
+            long hasOther = 0;
 
             // Each flag becomes 1 once its class occurs: digits per Pubfunc.IsNumeric, then codes
             // 65-90, then 97-122, then any other code from 33 to 136. A space (32) or a control
@@ -99,20 +99,20 @@ namespace ESCreateDB
                 string l_s = pwd.Substring(i, 1);
                 if (Pubfunc.IsNumeric(l_s))
                 {
-                    l1 = 1;
+                    hasDigit = 1;
                 }
                 else if (Str2ACSII(l_s) >= 65 && Str2ACSII(l_s) <= 90)
                 {
-                    l2 = 1;
+                    hasUpper = 1;
                 }
                 else if (Str2ACSII(l_s) >= 97 && Str2ACSII(l_s) <= 122)
                 {
-                    l3 = 1;
+                    hasLower = 1;
 
                 }
                 else if (Str2ACSII(l_s) >= 33 && Str2ACSII(l_s) <= 136)
                 {
-                    l4 = 1;
+                    hasOther = 1;
                 }
                 else
                 {
@@ -125,7 +125,7 @@ namespace ESCreateDB
 
             // The four flags add up to at most 4, so this check passes only when all four classes
             // are present.
-            if (l2 + l3 + l1 + l4 <= 3)
+            if (hasUpper + hasLower + hasDigit + hasOther <= 3)
             {
                 errMsg = ResourceControl.LoadResString(41210, "密码需要满足所有条件");
                 return false;
