@@ -461,10 +461,10 @@ public class modInitDBFunc
 		dba.UpdateTable("ES_HomeInfo", field, null, "ESModel");
 		if (!string.IsNullOrEmpty(appDbs))
 		{
-			string[] strArray = appDbs.Split(new char[] { ',' });
-			for (int i = 0; i < strArray.Length; i++)
+			string[] appDbNames = appDbs.Split(new char[] { ',' });
+			for (int i = 0; i < appDbNames.Length; i++)
 			{
-				dba.UpdateTable("ES_HomeInfo", field, null, strArray[i]);
+				dba.UpdateTable("ES_HomeInfo", field, null, appDbNames[i]);
 			}
 		}
         dba.CommitTrans();
