@@ -158,7 +158,7 @@ public class modInitDBFunc
 			int num2;
 			int folder;
             int coverExists;
-            string[] strArray;
+            string[] fields;
             string line;
 			string path = Path.Combine(StartupPath(), "ESUpgFile.txt");
 			if (!File.Exists(path))
@@ -170,8 +170,8 @@ public class modInitDBFunc
 			while (!reader.EndOfStream)
 			{
 				line = reader.ReadLine().Trim();
-				strArray = line.Split(new char[] { ',' });
-				fileName = strArray[0];
+				fields = line.Split(new char[] { ',' });
+				fileName = fields[0];
 				filePath = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
 				if (!File.Exists(filePath))
 				{
@@ -183,10 +183,10 @@ public class modInitDBFunc
 				}
 				// A line with fewer than five fields, or with fields that are not numbers, throws
 				// here and stops the whole import.
-				num2 = int.Parse(strArray[1]);
-				folder = int.Parse(strArray[2]);
-				coverExists = int.Parse(strArray[3]);
-				str8 = strArray[4];
+				num2 = int.Parse(fields[1]);
+				folder = int.Parse(fields[2]);
+				coverExists = int.Parse(fields[3]);
+				str8 = fields[4];
 				str9 = DBHelper.EncryptSM4(str8, "<SM4_KEY_1>");
                 str10 = DBHelper.EncryptSM4(DateTime.Now.ToString(), "<SM4_KEY_2>");
                 str11 = DBHelper.EncryptSM4(str10, "<SM4_KEY_3>");
@@ -236,20 +236,20 @@ public class modInitDBFunc
                 }
             }
 
-			string[] strArray2;
+			string[] foundNames;
             cESParams fieldValue2;
             cESParams condition;
 			if (fileId > 0)
 			{
 				// fileNames holds only names that were found; blobs are loaded from "source", or else
 				// from the startup folder.
-				strArray2 = fileNames.Split(new char[] { ',' });
-				for (num2 = 0; num2 < strArray2.Length; num2++)
+				foundNames = fileNames.Split(new char[] { ',' });
+				for (num2 = 0; num2 < foundNames.Length; num2++)
 				{
-                    modMain.showMsg(strArray2[num2]);
+                    modMain.showMsg(foundNames[num2]);
                     fieldValue2 = new cESParams();
                     condition = new cESParams();
-                    fileName = strArray2[num2];
+                    fileName = foundNames[num2];
                     filePath = CurrentDirectory() + Path.DirectorySeparatorChar + "source" + Path.DirectorySeparatorChar + fileName;
                     if (!File.Exists(filePath))
                     {
