@@ -625,8 +625,8 @@ class SheetWriter
         XmlElement node;
         int m_clr = 0;
         cESParams m_params = new cESParams();
-        int strid;
-        string str = "";
+        int lineStyle;
+        string dashPattern = "";
         for (int i = 0; i < p_shelll.ChildNodes.Count; i++)
         {
 
@@ -637,17 +637,17 @@ class SheetWriter
                 m_clr = int.Parse(node.GetAttribute("color_RGB"));
             }
             m_params.SetInt(0, "", int.Parse(node.GetAttribute("id")), false, null);
-            strid = 0;
-            str = "";
+            lineStyle = 0;
+            dashPattern = "";
             // ParseLineStyle splits the style text into a numeric style id and a compound text,
             // which is stored in the compoundarray column.
-            PrintSettings.ParseLineStyle(node.GetAttribute("style"), ref strid, ref str);
-            m_params.SetInt(1, "", strid, false, null);
+            PrintSettings.ParseLineStyle(node.GetAttribute("style"), ref lineStyle, ref dashPattern);
+            m_params.SetInt(1, "", lineStyle, false, null);
             // The weight attribute is an integer cast to BorderWeight and then converted into a
             // line width.
             m_params.SetDouble(2, "", PrintSettings.BorderWeightToWidth((BorderWeight)int.Parse(node.GetAttribute("weight"))), false, null);
             m_params.SetInt(3, "", m_clr, false, null);
-            m_params.SetText(4, "", str, false, false, null);
+            m_params.SetText(4, "", dashPattern, false, false, null);
         }
         if (m_params.count > 0)
         {
