@@ -682,15 +682,15 @@ namespace ESWindowsSecurity
             for (int i = lvIPWait.CheckedItems.Count - 1; i >= 0; i--)
             {
                 ListViewItem item = lvIPWait.CheckedItems[i];
-                string text = item.Text;
+                string address = item.Text;
                 // Wait-list rows read "address(count)"; only the text before the first "(" is
                 // passed to the firewall.
-                if (text.Contains("("))
+                if (address.Contains("("))
                 {
-                    int pos = text.IndexOf("(");
-                    text = text.Substring(0, pos);
+                    int pos = address.IndexOf("(");
+                    address = address.Substring(0, pos);
                 }
-                this.blockIP(item.Index, text);
+                this.blockIP(item.Index, address);
             }
         }
 
