@@ -24,8 +24,8 @@ public class UiTranslator
             //set caption of form
             if (isForm && f.Tag != null)
             {
-                string str = Translate(f.Tag.ToString());
-                if (str != "") f.Text = str;
+                string resText = Translate(f.Tag.ToString());
+                if (resText != "") f.Text = resText;
             }
             //set caption of forms' controls
             foreach (Control c in f.Controls)
