@@ -54,11 +54,11 @@ namespace PackUpdate
                 if (IsConfigRequired())
                 {
                     string resString = ResourceControl.LoadResString(28505, "需要编写客户端配置文件sysset.ini指定AutoUp服务");
-                    string[] strArray = new string[1]
+                    string[] msgArgs = new string[1]
                     {
             targetVersion
                     };
-                    ErrorControl.EchoError(null, -1, ResourceControl.GetErrMsg(resString, strArray), "");
+                    ErrorControl.EchoError(null, -1, ResourceControl.GetErrMsg(resString, msgArgs), "");
                 }
                 else
                 {
@@ -74,12 +74,12 @@ namespace PackUpdate
                     if (failCount != 0)
                     {
                         string resString = ResourceControl.LoadResString(28510, "自动更新组件下载失败，错误代码：%s,错误原因：%s");
-                        string[] strArray = new string[2]
+                        string[] msgArgs = new string[2]
                         {
               failCount.ToString(),
               failFiles
                         };
-                        ErrorControl.EchoError(null, -1, ResourceControl.GetErrMsg(resString, strArray) + " " + ResourceControl.LoadResString(28512, "自动更新组件更新失败，需要客户端手工下载AutoUp.exe替换原有AutoUp.exe,然后启动AutoUp"), "");
+                        ErrorControl.EchoError(null, -1, ResourceControl.GetErrMsg(resString, msgArgs) + " " + ResourceControl.LoadResString(28512, "自动更新组件更新失败，需要客户端手工下载AutoUp.exe替换原有AutoUp.exe,然后启动AutoUp"), "");
                     }
                     else
                     {
@@ -89,11 +89,11 @@ namespace PackUpdate
                         modPackFunc.DeleteLocalDb("");
                         modClearFile.ClearFile();
                         string resString = ResourceControl.LoadResString(28511, "自动更新组件更新成功，当前版本:%s");
-                        string[] strArray = new string[1]
+                        string[] msgArgs = new string[1]
                         {
               targetVersion
                         };
-                        ErrorControl.EchoMsg(ResourceControl.GetErrMsg(resString, strArray), false, "");
+                        ErrorControl.EchoMsg(ResourceControl.GetErrMsg(resString, msgArgs), false, "");
                         // Mode 1 starts AutoUp.exe and mode 2 AutoServer.exe, each only if present
                         // beside this program; mode 3 runs AutoUpgrade.exe by bare name; any other
                         // value starts nothing.
