@@ -4,7 +4,7 @@ Namespace ObtaTor
     ''' gives the default text).
     ''' </summary>
     Public Module Localizer
-        Public Function tdy(resId As Object, Optional defaultText As String = "") As String
+        Public Function LoadResString(resId As Object, Optional defaultText As String = "") As String
             Return ResourceControl.LoadResString(CStr(resId), defaultText)
         End Function
     End Module

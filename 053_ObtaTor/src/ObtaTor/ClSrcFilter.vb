@@ -35,53 +35,53 @@ Public Class DataFilterFunc
         Select Case UCase(pCode)
             Case "DATATABLE"
                 ''章节信息
-                LocalizeFilterField = tdy(5409)
+                LocalizeFilterField = LoadResString(5409)
             Case "LOCKSTATE"
                 ''锁定标志
-                LocalizeFilterField = tdy(5410)
+                LocalizeFilterField = LoadResString(5410)
             Case "LSTFILLERNAME"
                 '' 最后填写人
-                LocalizeFilterField = tdy(5411)
+                LocalizeFilterField = LoadResString(5411)
             Case "FILLDATE"
                 '' 填写日期
-                LocalizeFilterField = tdy(5412)
+                LocalizeFilterField = LoadResString(5412)
             Case "FILLUSERNAME"
                 '' 填写人 
-                LocalizeFilterField = tdy(5413)
+                LocalizeFilterField = LoadResString(5413)
             Case "FILLDEPTNAME"
                 '' 所在科室
-                LocalizeFilterField = tdy(5414)
+                LocalizeFilterField = LoadResString(5414)
             Case "RCDESC"
                 '' 病案归类名
-                LocalizeFilterField = tdy(5427)
+                LocalizeFilterField = LoadResString(5427)
             Case "PRINTTIME"
                 ''打印时间
-                LocalizeFilterField = tdy(5423)
+                LocalizeFilterField = LoadResString(5423)
             Case "LSTFILLDATE"
                 ''  最后填写时间
-                LocalizeFilterField = tdy(5424)
+                LocalizeFilterField = LoadResString(5424)
             Case "REPLACERNAME_LSTFILL"
                 '' 最后替换人姓名
-                LocalizeFilterField = tdy(5425)
+                LocalizeFilterField = LoadResString(5425)
             Case "TNAME"
                 ''项目名称
-                LocalizeFilterField = tdy(5403)
+                LocalizeFilterField = LoadResString(5403)
             Case "CREBYNAME"
                 ''''创建人
-                LocalizeFilterField = tdy(5404)
+                LocalizeFilterField = LoadResString(5404)
             Case "CREDATE"
                 ''创建日期
-                LocalizeFilterField = tdy(5405)
+                LocalizeFilterField = LoadResString(5405)
             Case "WIDESC"
-                LocalizeFilterField = tdy(5427)
+                LocalizeFilterField = LoadResString(5427)
             Case "DLDATE"
-                LocalizeFilterField = tdy(5407)
+                LocalizeFilterField = LoadResString(5407)
             Case "COMDATE"
                 ''完成日期
-                LocalizeFilterField = tdy(5408)
+                LocalizeFilterField = LoadResString(5408)
             Case "COMBYNAME_A"
                 '' 签名人
-                LocalizeFilterField = tdy(5425)
+                LocalizeFilterField = LoadResString(5425)
             Case Else
                 LocalizeFilterField = ""
         End Select
@@ -340,16 +340,16 @@ Public Class DataFilterFunc
             Case CESEnum_CompOp.opLE
                 LocalizeCompOp = "<="
             Case CESEnum_CompOp.opRepeat
-                LocalizeCompOp = tdy("R27549", "重复值")
+                LocalizeCompOp = LoadResString("R27549", "重复值")
             Case CESEnum_CompOp.opCount
-                LocalizeCompOp = tdy("R27559", "计数")
+                LocalizeCompOp = LoadResString("R27559", "计数")
             Case CESEnum_CompOp.opIn
-                LocalizeCompOp = tdy("R27561", "属于")
+                LocalizeCompOp = LoadResString("R27561", "属于")
             Case Else
                 ' Operators without their own case map to consecutive caption ids from 27519:
                 ' operator value 7 gives 27519, 8 gives 27520, and so on. Adding or renumbering
                 ' enum members shifts these captions.
-                LocalizeCompOp = tdy(27519 + CInt(pOp) - 7)
+                LocalizeCompOp = LoadResString(27519 + CInt(pOp) - 7)
         End Select
     End Function
 End Class

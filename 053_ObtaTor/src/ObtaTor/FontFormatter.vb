@@ -13,13 +13,13 @@ Namespace ObtaTor
         Public Shared Function GetFontStyle(style As FontStyle2) As String
             Select Case style
                 Case FontStyle2.Italic
-                    Return Localizer.tdy("R26901", "倾斜")
+                    Return Localizer.LoadResString("R26901", "倾斜")
                 Case FontStyle2.Bold
-                    Return Localizer.tdy("R26902", "加粗")
+                    Return Localizer.LoadResString("R26902", "加粗")
                 Case FontStyle2.BoldAndItalic
-                    Return Localizer.tdy("R26903", "加粗 倾斜")
+                    Return Localizer.LoadResString("R26903", "加粗 倾斜")
                 Case Else
-                    Return Localizer.tdy("R26900", "常规")
+                    Return Localizer.LoadResString("R26900", "常规")
             End Select
         End Function
     End Class

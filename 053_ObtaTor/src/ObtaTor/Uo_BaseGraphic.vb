@@ -808,9 +808,9 @@ Public Class Uo_BaseGraphic
                 CLn = CType(_lines.Item(i), CLine)
 
                 If CLn.StartKey = s And CLn.EndKey = e Then
-                    Dim msg As String = Localizer.tdy("R34630", "任务 @ 与 @ 间已存在流程连线，请重新选择需要连线的任务。")
+                    Dim msg As String = Localizer.LoadResString("R34630", "任务 @ 与 @ 间已存在流程连线，请重新选择需要连线的任务。")
                     Call MsgBox(ErrorControl.GetErrMsg(msg, New Object() {TryCast(_shapes.Item(s), CShape).Text, TryCast(_shapes.Item(e), CShape).Text}), _
-                         MsgBoxStyle.Information, Localizer.tdy("R14", "提示"))
+                         MsgBoxStyle.Information, Localizer.LoadResString("R14", "提示"))
                     HasLineByShape = True
                     Exit Function
                 End If

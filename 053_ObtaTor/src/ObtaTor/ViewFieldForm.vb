@@ -151,11 +151,11 @@ L0:
         With grd
             .RowCount = 0
             .ClearCols()
-            .AddCol(Localizer.tdy("R37026", "表达式"), 200, MyGrid.CESEnum_GridColEditStyle.egcesChooseEditor, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
-            .AddCol(Localizer.tdy("R37027", "字段名"), 150, MyGrid.CESEnum_GridColEditStyle.egcesTextBox, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
+            .AddCol(Localizer.LoadResString("R37026", "表达式"), 200, MyGrid.CESEnum_GridColEditStyle.egcesChooseEditor, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
+            .AddCol(Localizer.LoadResString("R37027", "字段名"), 150, MyGrid.CESEnum_GridColEditStyle.egcesTextBox, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
             .AddCol("oldName", 0, MyGrid.CESEnum_GridColEditStyle.egcesNothing, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
             .AddCol("baseType", 0, MyGrid.CESEnum_GridColEditStyle.egcesNothing, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
-            .AddCol(Localizer.tdy(CStr(53980), "数据格式"), 100, MyGrid.CESEnum_GridColEditStyle.egcesChooseEditor, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
+            .AddCol(Localizer.LoadResString(CStr(53980), "数据格式"), 100, MyGrid.CESEnum_GridColEditStyle.egcesChooseEditor, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
             .AddCol("", 0, MyGrid.CESEnum_GridColEditStyle.egcesNothing, MyGrid.CESEnum_GridColDataType.egcdtString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal, False, 0)
         End With
         fieldCount = mView.Fields.Count
@@ -175,7 +175,7 @@ L0:
         On Error GoTo L1
         ' A view with no fields is rejected.
         If grd.RowCount = 0 Then
-            Err.Raise(37028, , Localizer.tdy("R37028"))
+            Err.Raise(37028, , Localizer.LoadResString("R37028"))
         End If
         Dim hasDuplicate As Boolean = False
         Dim duplicateNames As String
@@ -189,13 +189,13 @@ L0:
         grd.SetRowColor(0, grd.RowCount - 1, MyGrid.CESEnum_GrdColor.egcWhite)
         For i = 0 To grd.RowCount - 1
             If grd.Text(i, 1) = "" Or grd.Text(i, 2) = "" Then
-                Err.Raise(37029, , Localizer.tdy("R37029"))
+                Err.Raise(37029, , Localizer.LoadResString("R37029"))
             End If
             ' Expressions longer than 4000 characters are rejected. The message names the field,
             ' the limit and the expression.
             maxLength = 4000
             If grd.Text(i, 1).Length > maxLength Then
-                Err.Raise(-1, , Localizer.tdz(Localizer.tdy("54965", "字段 @ 的限定长度是 @, 赋值内容 @ 超长。"), grd.Text(i, 2), maxLength, grd.Text(i, 1)))
+                Err.Raise(-1, , Localizer.tdz(Localizer.LoadResString("54965", "字段 @ 的限定长度是 @, 赋值内容 @ 超长。"), grd.Text(i, 2), maxLength, grd.Text(i, 1)))
             End If
             For j = i + 1 To grd.RowCount - 1
                 ' Names are compared case-insensitively, both with later rows' names and with
@@ -215,7 +215,7 @@ L0:
             End If
         Next
         If hasDuplicate = True Then
-            Err.Raise(37040, , Localizer.tdz(Localizer.tdy("R37040"), duplicateNames))
+            Err.Raise(37040, , Localizer.tdz(Localizer.LoadResString("R37040"), duplicateNames))
         End If
         CheckInput = True
 L0:
@@ -239,7 +239,7 @@ L1:
             ' A confirmation is asked only when a format is set. Clearing removes both the shown
             ' format name and the hidden format string.
             If grd.Text(rowIndex, columnIndex) = "" Then Exit Sub
-            If ErrorControl.EchoMsg(Localizer.tdy("R21316", "是否清除数据格式?"), ErrorControl.QuestionStyle(), Localizer.tdy(CStr(14))).Equals(DialogResult.No) Then
+            If ErrorControl.EchoMsg(Localizer.LoadResString("R21316", "是否清除数据格式?"), ErrorControl.QuestionStyle(), Localizer.LoadResString(CStr(14))).Equals(DialogResult.No) Then
                 Exit Sub
             End If
             grd.Text(rowIndex, columnIndex) = ""

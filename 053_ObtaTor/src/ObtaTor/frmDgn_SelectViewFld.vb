@@ -92,8 +92,8 @@ Public Class frmDgn_SelectViewFld
     End Sub
 
     Private Sub getColumns()
-        Grid.AddCol(Localizer.tdy("27231", "数据表"), "100", Ocx11.MyGrid.CESEnum_GridColEditStyle.Normal, Ocx11.MyGrid.CESEnum_GridColDataType.TVarChar, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal, False, 0)
-        Grid.AddCol(Localizer.tdy("35902", "字段"), "200", Ocx11.MyGrid.CESEnum_GridColEditStyle.Normal, Ocx11.MyGrid.CESEnum_GridColDataType.TVarChar, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal, False, 0)
+        Grid.AddCol(Localizer.LoadResString("27231", "数据表"), "100", Ocx11.MyGrid.CESEnum_GridColEditStyle.Normal, Ocx11.MyGrid.CESEnum_GridColDataType.TVarChar, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal, False, 0)
+        Grid.AddCol(Localizer.LoadResString("35902", "字段"), "200", Ocx11.MyGrid.CESEnum_GridColEditStyle.Normal, Ocx11.MyGrid.CESEnum_GridColDataType.TVarChar, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal, False, 0)
         ' Zero width hides this column; it keeps the full syntax that is verified and returned.
         Grid.AddCol("Exp", 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Normal, Ocx11.MyGrid.CESEnum_GridColDataType.TVarChar, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal, False, 0)
         SearchBox.Grid = Grid
@@ -127,7 +127,7 @@ Public Class frmDgn_SelectViewFld
     End Sub
 
     Private Sub loadTv()
-        tv.AddNode("t0", Localizer.tdy("48253", "全部"), "", "", "", False, False, False, Nothing, -1)
+        tv.AddNode("t0", Localizer.LoadResString("48253", "全部"), "", "", "", False, False, False, Nothing, -1)
         If Not String.IsNullOrEmpty(sourceTables) Then
             Dim myTables = sourceTables.Split(","c)
             For i = 0 To myTables.Length - 1

@@ -46,13 +46,13 @@ Public Class frmRun_InsertRow
         '验证输入的数字的有效性
         Dim strNum As String = Trim$(txtNum.Text)
         If Not IsNumeric(strNum) Then
-            EchoMsg(Localizer.tdy("R24509"))
+            EchoMsg(Localizer.LoadResString("R24509"))
             Return False
         ElseIf CDbl(strNum) < 1 Then
-            EchoMsg(Localizer.tdy("R24510"))
+            EchoMsg(Localizer.LoadResString("R24510"))
             Return False
         ElseIf CDbl(strNum) <> Fix(CDbl(strNum)) OrElse CDbl(strNum) > Integer.MaxValue Then
-            EchoMsg(Localizer.tdy("R24509"))
+            EchoMsg(Localizer.LoadResString("R24509"))
             Return False
         End If
         Return True
