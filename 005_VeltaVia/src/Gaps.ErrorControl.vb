@@ -1,10 +1,6 @@
 ''' <summary>The texts of the error and message boxes by resource id ("R56"), from VeltaVia's string table (026's
 ''' ErrorControl and the add-in read them).</summary>
 Friend Module ResourceText
-    Friend Function cjc(ByVal id As String, Optional ByVal defaultText As String = "") As String
-        Return ResourceControl.LoadResString(id, defaultText)
-    End Function
-
     Friend Function GetText(ByVal id As String, Optional ByVal defaultText As String = "") As String
         Return ResourceControl.LoadResString(id, defaultText)
     End Function

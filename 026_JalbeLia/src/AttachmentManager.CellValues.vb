@@ -122,14 +122,14 @@ Partial Friend Class AttachmentManager
                     If field.BaseType = ESCore3.CESEnum_BaseType.ESNumber Then
                         NormalizeCellValue(cellVal, field.BaseType, isNull, False, field.TimeFmt, "")
                         If cellVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsNumeric(cellVal) Then
-                            Err.Raise(-1, , ResourceText.cjd(ResourceText.cjc("R54954", "@ 列是数字类型，值 @ 无效。"), field.FldName, cellVal))
+                            Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), field.FldName, cellVal))
                         End If
                     ElseIf field.BaseType = ESCore3.CESEnum_BaseType.ESTime Then
                         NormalizeCellValue(cellVal, field.BaseType, isNull, False, field.TimeFmt, "")
                         ' The message shows origVal because an unusable time has already been
                         ' replaced by Nothing.
                         If origVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsDate(cellVal) Then
-                            Err.Raise(-1, , ResourceText.cjd(ResourceText.cjc("R54955", "@ 列是时间类型，值 @ 无效。"), field.FldName, origVal))
+                            Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), field.FldName, origVal))
                         End If
                     ElseIf field.BaseType = ESCore3.CESEnum_BaseType.ESNote Then
                         NormalizeCellValue(cellVal, field.BaseType, isNull, False, field.TimeFmt, field.IgnoreChar)
@@ -271,11 +271,11 @@ Partial Friend Class AttachmentManager
                     If validate Then
                         If curFld.BaseType = ESCore3.CESEnum_BaseType.ESNumber Then
                             If cellVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsNumeric(cellVal) Then
-                                Err.Raise(-1, , ResourceText.cjd(ResourceText.cjc("R54954", "@ 列是数字类型，值 @ 无效。"), fld.FldName, cellVal))
+                                Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), fld.FldName, cellVal))
                             End If
                         ElseIf curFld.BaseType = ESCore3.CESEnum_BaseType.ESTime Then
                             If origVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsDate(cellVal) Then
-                                Err.Raise(-1, , ResourceText.cjd(ResourceText.cjc("R54955", "@ 列是时间类型，值 @ 无效。"), fld.FldName, origVal))
+                                Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), fld.FldName, origVal))
                             End If
                         End If
                     End If

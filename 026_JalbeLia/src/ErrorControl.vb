@@ -40,7 +40,7 @@ Public Class ErrorControl
         ' logout path instead of the error form, and the result stays False.
         If num = 40208 OrElse CheckConnClose_(errDesc) Then
             If notLogout Then
-                EchoMsg(hwnd, ResourceText.cjc("R56"))
+                EchoMsg(hwnd, ResourceText.GetText("R56"))
             End If
             Logout(notLogout)
         Else
@@ -60,7 +60,7 @@ Public Class ErrorControl
 
     Public Shared Function CheckConnClose_(errDesc As String) As Boolean
         ' True when the description contains either resource text R8302 or R8303.
-        Return InStr(1, errDesc, ResourceText.cjc("R8302")) > 0 OrElse InStr(1, errDesc, ResourceText.cjc("R8303")) > 0
+        Return InStr(1, errDesc, ResourceText.GetText("R8302")) > 0 OrElse InStr(1, errDesc, ResourceText.GetText("R8303")) > 0
     End Function
 
     Public Shared Function EchoMsg(msg As String) As DialogResult
@@ -193,7 +193,7 @@ Public Class ErrorControl
 
     Public Shared Function GetErrMsgFromRes(resNum As String, defaultV As String, ParamArray params() As Object) As String
         Dim result As String
-        Dim msg As String = ResourceText.cjc(resNum, defaultV)
+        Dim msg As String = ResourceText.GetText(resNum, defaultV)
         result = GetErrMsg(msg, params)
         Return result
     End Function
@@ -250,7 +250,7 @@ Public Class ErrorControl
     Public Shared Sub RaiseError(errNumber As Integer, errSource As String, ParamArray params() As Object)
         Dim i As Integer, upper As Integer, pos As Integer
         ' The template is looked up by the number's text.
-        Dim msg As String = ResourceText.cjc(CStr(errNumber))
+        Dim msg As String = ResourceText.GetText(CStr(errNumber))
         If IsArray(params) Then
             upper = UBound(params, 1)
             For i = 0 To upper
@@ -272,7 +272,7 @@ Public Class ErrorControl
         On Error Resume Next
         Dim notFound As Boolean
         Dim i As Integer, upper As Integer, pos As Integer
-        ErrMsg = ResourceText.cjc(CStr(number))
+        ErrMsg = ResourceText.GetText(CStr(number))
         ' With no template the number becomes the text, and params then replace it as a comma
         ' list. For example, ErrMsg(5, "a", "b") gives "a,b", while ErrMsg(5) with no params
         ' gives "5".

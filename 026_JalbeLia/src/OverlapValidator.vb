@@ -13,7 +13,7 @@ Module OverlapValidator
     Public Function CheckRtfsOverLap_(rt As ESRtTables) As Boolean
         Dim info As String = ""
         If (rt.FldsOverlap(info)) Then
-            If (ErrorControl.EchoMsg(ResourceText.cjc("R21312", "本表字段与其他表字段区域有重叠，是否继续保存？重叠区域如下: ") & vbCrLf & info, MessageBoxButtons.YesNo) = System.Windows.Forms.DialogResult.Yes) Then
+            If (ErrorControl.EchoMsg(ResourceText.GetText("R21312", "本表字段与其他表字段区域有重叠，是否继续保存？重叠区域如下: ") & vbCrLf & info, MessageBoxButtons.YesNo) = System.Windows.Forms.DialogResult.Yes) Then
                 Return True
             Else
                 Return False
@@ -59,10 +59,10 @@ Module OverlapValidator
                         Continue Do
                     End If
                     PubFunc.AppItemToList(str1 + str2, checkList, ",", False)
-                    info = PubFunc.AppItemToList(str1 + ResourceText.cjc("R27543", "和") + str2, info, ",", False)
+                    info = PubFunc.AppItemToList(str1 + ResourceText.GetText("R27543", "和") + str2, info, ",", False)
                     rs.MoveNext()
                 Loop
-                If (ErrorControl.EchoMsg(ResourceText.cjc("R21312", "本表字段与其他表字段区域有重叠，是否继续保存？重叠区域如下: ") + vbCrLf + info, MessageBoxButtons.YesNo) <> System.Windows.Forms.DialogResult.Yes) Then
+                If (ErrorControl.EchoMsg(ResourceText.GetText("R21312", "本表字段与其他表字段区域有重叠，是否继续保存？重叠区域如下: ") + vbCrLf + info, MessageBoxButtons.YesNo) <> System.Windows.Forms.DialogResult.Yes) Then
                     Return False
                 End If
             End If
