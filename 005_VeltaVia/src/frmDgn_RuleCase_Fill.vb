@@ -272,8 +272,8 @@ ErrH:
 					' Fields already in the fill settings show their stored expression and are
 					' coloured. All others show the 9092 resource text.
 					If m_oFillManner.ContainsId(fId) Then
-						fExp = CType(m_oFillManner, ESRuleNewC_FillManner).ItemById(fId).Expr
-						isSelected = CType(m_oFillManner, ESRuleNewC_FillManner).ItemById(fId).IfIndex
+						fExp = m_oFillManner.ItemById(fId).Expr
+						isSelected = m_oFillManner.ItemById(fId).IfIndex
 						'为选中的列填成红色
 						grid.SetRowColor(fRow)
 					Else

@@ -274,7 +274,7 @@ ErrHand:
 
         Dim i As Integer, sRng As String
         Dim iRow1 As Integer, iCol1 As Integer, iRow2 As Integer, iCol2 As Integer
-        With CType(oNode, System.Xml.XmlElement)
+        With oNode
             iRow1 = CInt(.GetAttribute("Row1"))
             iCol1 = CInt(.GetAttribute("Col1"))
             iRow2 = CInt(.GetAttribute("Row2"))

@@ -79,7 +79,7 @@ EchoError_Renamed:
         With Me.grd
             ' An empty DeptNames shows the "not specified" text. btnOk decides scope from DeptIds,
             ' so that text is never saved back.
-            .SetRow(r, New Object() {IIf(aci.AuthBy = CInt(0), m_sByRole, m_sByUser), IIf(aci.AuthBy = CInt(0), aci.RoleName, aci.UserName), IIf(aci.DeptNames = "", ResourceControl.LoadResString(20628), aci.DeptNames), aci.DeptIds, aci.AuthBy, IIf(aci.AuthBy = CInt(0), aci.RoleId, aci.UserId)})
+            .SetRow(r, New Object() {IIf(aci.AuthBy = 0, m_sByRole, m_sByUser), IIf(aci.AuthBy = 0, aci.RoleName, aci.UserName), IIf(aci.DeptNames = "", ResourceControl.LoadResString(20628), aci.DeptNames), aci.DeptIds, aci.AuthBy, IIf(aci.AuthBy = 0, aci.RoleId, aci.UserId)})
         End With
     End Sub
 
@@ -143,7 +143,7 @@ EchoError_Renamed:
         Dim sRoleIds As String = "", sRoleNames As String = ""
         Dim sAddedIds As String = Me.GetRolesInGrd()
         If PubSelectFunc.SelectRole(sRoleIds, sRoleNames, sAddedIds) = False Then Exit Sub
-        AddItem(sRoleIds, sRoleNames, CInt(0))
+        AddItem(sRoleIds, sRoleNames, 0)
     End Sub
 
     Private Sub AddItem(ByVal ids As String, ByVal names As String, ByVal authType As Integer)
@@ -161,7 +161,7 @@ EchoError_Renamed:
             ' Only users are checked for duplicates here. AuthBy is compared as well, so a user
             ' whose id equals a listed role id is still added. Roles are kept unique by passing
             ' the listed ids to SelectRole.
-            If authType = CInt(1) Then
+            If authType = 1 Then
                 For r = 0 To Me.grd.RowCount - 1
                     If Me.grd.Text(r, CESEnum_GrdCol.AuthBy) = authType.ToString AndAlso _
                         Me.grd.Text(r, CESEnum_GrdCol.RoleId) = aryIds(idx) Then
@@ -179,10 +179,10 @@ EchoError_Renamed:
                 oNewAci = New CESType_WFSelfAci
                 With oNewAci
                     .AuthBy = authType
-                    .RoleId = CInt(IIf(authType = CInt(0), aryIds(idx), CInt(0)))
-                    .RoleName = CStr(IIf(authType = CInt(0), aryNames(idx), ""))
-                    .UserId = CInt(IIf(authType = CInt(1), aryIds(idx), CInt(0)))
-                    .UserName = CStr(IIf(authType = CInt(1), aryNames(idx), ""))
+                    .RoleId = CInt(IIf(authType = 0, aryIds(idx), 0))
+                    .RoleName = CStr(IIf(authType = 0, aryNames(idx), ""))
+                    .UserId = CInt(IIf(authType = 1, aryIds(idx), 0))
+                    .UserName = CStr(IIf(authType = 1, aryNames(idx), ""))
                 End With
                 SetAciToGrd_(r, oNewAci)
             End If
@@ -207,10 +207,10 @@ EchoError_Renamed:
     Private Sub btnAddUser_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAddUser.Click
         Dim sUserIds As String = "", sUserNames As String = "", sRealNames As String = "", _
         sDeptIds As String = "", sDeptNames As String = ""
-        If PubSelectFunc.SelectUsers(sUserIds, sRealNames, sDeptIds, sDeptNames, sUserNames, "", CInt(0), "", True) = False Then
+        If PubSelectFunc.SelectUsers(sUserIds, sRealNames, sDeptIds, sDeptNames, sUserNames, "", 0, "", True) = False Then
             Exit Sub
         End If
-        AddItem(sUserIds, sRealNames, CInt(1))
+        AddItem(sUserIds, sRealNames, 1)
     End Sub
 
     Private Sub btnDelRole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDelRole.Click
@@ -243,14 +243,14 @@ EchoError_Renamed:
                         ' Any nonzero AuthBy is read as a user row, so the id and name come from
                         ' the RoleId and RoleName columns.
                         .AuthBy = CInt(Me.grd.Text(i, CESEnum_GrdCol.AuthBy))
-                        .RoleId = CInt(IIf(.AuthBy = CInt(0), Me.grd.Text(i, CESEnum_GrdCol.RoleId), CInt(0)))
-                        .RoleName = CStr(IIf(.AuthBy = CInt(0), Me.grd.Text(i, CESEnum_GrdCol.RoleName), ""))
-                        .UserId = CInt(IIf(.AuthBy <> CInt(0), Me.grd.Text(i, CESEnum_GrdCol.RoleId), CInt(0)))
-                        .UserName = CStr(IIf(.AuthBy <> CInt(0), Me.grd.Text(i, CESEnum_GrdCol.RoleName), ""))
+                        .RoleId = CInt(IIf(.AuthBy = 0, Me.grd.Text(i, CESEnum_GrdCol.RoleId), 0))
+                        .RoleName = CStr(IIf(.AuthBy = 0, Me.grd.Text(i, CESEnum_GrdCol.RoleName), ""))
+                        .UserId = CInt(IIf(.AuthBy <> 0, Me.grd.Text(i, CESEnum_GrdCol.RoleId), 0))
+                        .UserName = CStr(IIf(.AuthBy <> 0, Me.grd.Text(i, CESEnum_GrdCol.RoleName), ""))
                         .DeptIds = Me.grd.Text(i, CESEnum_GrdCol.DeptIds)
                         ' No department ids gives scope 0 and an empty name list. For example,
                         ' DeptIds "" gives DeptScope 0 and DeptNames "".
-                        .DeptScope = CInt(IIf(.DeptIds = "", CInt(0), CInt(1)))
+                        .DeptScope = CInt(IIf(.DeptIds = "", 0, 1))
                         .DeptNames = CStr(IIf(.DeptIds = "", "", Me.grd.Text(i, CESEnum_GrdCol.DeptNames)))
                     End With
                     m_oWFSelfAcl.Add(oAci)

@@ -440,8 +440,8 @@ L1:
 
             oFmNode = moXML.CreateElement("fm")
             dvNode.AppendChild(oFmNode)
-            oFmNode.SetAttribute("t", CType(1, Integer))
-            oFmNode.SetAttribute("sh", CType(sheetId, Integer))
+            oFmNode.SetAttribute("t", 1)
+            oFmNode.SetAttribute("sh", sheetId)
             oTmpNode = moXML.CreateElement("txt")
             oFmNode.AppendChild(oTmpNode)
             oTmpNode.InnerText = sFormula
@@ -452,12 +452,12 @@ L1:
             Dim rcNode As XmlElement = moXML.CreateElement("rc")
             oTmpNode.AppendChild(rcNode)
             With rcNode
-                .SetAttribute("sh", CType(sheetId, Integer))
-                .SetAttribute("i", CType(mlRcV, Integer)) : mlRcV = mlRcV + 1
-                .SetAttribute("r1", CType(lRow, Integer))
-                .SetAttribute("c1", CType(lCol, Integer))
-                .SetAttribute("r2", CType(lRow, Integer))
-                .SetAttribute("c2", CType(lCol, Integer))
+                .SetAttribute("sh", sheetId)
+                .SetAttribute("i", mlRcV) : mlRcV = mlRcV + 1
+                .SetAttribute("r1", lRow)
+                .SetAttribute("c1", lCol)
+                .SetAttribute("r2", lRow)
+                .SetAttribute("c2", lCol)
             End With
             oPasNode = moXML.CreateElement("pas")
             oFmNode.AppendChild(oPasNode)
@@ -482,8 +482,8 @@ L1:
 
             oFmNode = moXML.CreateElement("fm")
             dvNode.AppendChild(oFmNode)
-            oFmNode.SetAttribute("t", CType(2, Integer))
-            oFmNode.SetAttribute("sh", CType(sheetId, Integer))
+            oFmNode.SetAttribute("t", 2)
+            oFmNode.SetAttribute("sh", sheetId)
             oTmpNode = moXML.CreateElement("txt")
             oFmNode.AppendChild(oTmpNode)
             oTmpNode.InnerText = sFormula
@@ -494,12 +494,12 @@ L1:
             Dim rcNode As XmlElement = moXML.CreateElement("rc")
             oTmpNode.AppendChild(rcNode)
             With rcNode
-                .SetAttribute("sh", CType(sheetId, Integer))
-                .SetAttribute("i", CType(mlRcV, Integer)) : mlRcV = mlRcV + 1
-                .SetAttribute("r1", CType(lRow, Integer))
-                .SetAttribute("c1", CType(lCol, Integer))
-                .SetAttribute("r2", CType(lRow, Integer))
-                .SetAttribute("c2", CType(lCol, Integer))
+                .SetAttribute("sh", sheetId)
+                .SetAttribute("i", mlRcV) : mlRcV = mlRcV + 1
+                .SetAttribute("r1", lRow)
+                .SetAttribute("c1", lCol)
+                .SetAttribute("r2", lRow)
+                .SetAttribute("c2", lCol)
             End With
             oPasNode = moXML.CreateElement("pas")
             oFmNode.AppendChild(oPasNode)
@@ -519,11 +519,11 @@ L1:
         ' validation that failed partway.
         dvsAllNode.AppendChild(oDvs)
         oDvs.AppendChild(oRgNode)
-        oRgNode.SetAttribute("sh", CType(sheetId, Integer))
-        oRgNode.SetAttribute("r1", CType(lRow, Integer))
-        oRgNode.SetAttribute("c1", CType(lCol, Integer))
-        oRgNode.SetAttribute("r2", CType(lRow, Integer))
-        oRgNode.SetAttribute("c2", CType(lCol, Integer))
+        oRgNode.SetAttribute("sh", sheetId)
+        oRgNode.SetAttribute("r1", lRow)
+        oRgNode.SetAttribute("c1", lCol)
+        oRgNode.SetAttribute("r2", lRow)
+        oRgNode.SetAttribute("c2", lCol)
 
 L0:
         Exit Function
