@@ -187,8 +187,8 @@ L0:
                     colFrom = col1
                     colTo = col1
                 Else
-                    fillRange.SetRng(CInt(ArrayHelper.bjc(fld.Rng.r1, row1)), CInt(ArrayHelper.bjc(fld.Rng.c1, col1)),
-                        CInt(ArrayHelper.bjd(fld.Rng.r2, row2)), CInt(ArrayHelper.bjd(fld.Rng.c2, col2)),
+                    fillRange.SetRng(CInt(ArrayHelper.Max(fld.Rng.r1, row1)), CInt(ArrayHelper.Max(fld.Rng.c1, col1)),
+                        CInt(ArrayHelper.Min(fld.Rng.r2, row2)), CInt(ArrayHelper.Min(fld.Rng.c2, col2)),
                         table.SheetId)
                 End If
                 If _barcodeMode Then CollectFieldValues(row1, col1, row2, col2, fld, table, valueSet)
@@ -345,7 +345,7 @@ L0:
                 ' IDs. The agent run above may also add entries to both maps before they are read
                 ' here.
                 If autoIdMap.Count > 0 Then
-                    Dim autoIdList As String = ArrayHelper.bjb(autoIdMap, ";", ":", True)
+                    Dim autoIdList As String = ArrayHelper.JoinHash(autoIdMap, ";", ":", True)
                     If Not String.IsNullOrEmpty(autoIdList) Then
                         If Not unprotected Then unprotected = .UnprotectWorkbook(False)
                         .CreateAutoIds(autoIdList, autoIdTables, inRange, fillRange)
@@ -355,7 +355,7 @@ L0:
 
                 End If
                 If barcodeMap.Count > 0 Then
-                    Dim barcodeList As String = ArrayHelper.bjb(barcodeMap, ";", ":", True)
+                    Dim barcodeList As String = ArrayHelper.JoinHash(barcodeMap, ";", ":", True)
                     If Not String.IsNullOrEmpty(barcodeList) Then
                         If Not unprotected Then unprotected = .UnprotectWorkbook(False)
                         '根据标识id，计算生成新的标识条码
@@ -542,21 +542,21 @@ L0:
                             ' cleared.
                             If table.Style = CESEnum_TabStyle.v OrElse (table.Style = CESEnum_TabStyle.hv AndAlso fld.headMark = 1) Then
                                 If targetRange.r2 >= fieldRange.r1 AndAlso targetRange.r1 <= fieldRange.r2 Then
-                                    fieldRange.r1 = CInt(ArrayHelper.bjc(targetRange.r1, fieldRange.r1))
-                                    fieldRange.r2 = CInt(ArrayHelper.bjd(targetRange.r2, fieldRange.r2))
+                                    fieldRange.r1 = CInt(ArrayHelper.Max(targetRange.r1, fieldRange.r1))
+                                    fieldRange.r2 = CInt(ArrayHelper.Min(targetRange.r2, fieldRange.r2))
                                 End If
 
                             ElseIf table.Style = CESEnum_TabStyle.h OrElse (table.Style = CESEnum_TabStyle.hv AndAlso fld.headMark = 2) Then
                                 If targetRange.c2 >= fieldRange.c1 AndAlso targetRange.c1 <= fieldRange.c2 Then
-                                    fieldRange.c1 = CInt(ArrayHelper.bjc(targetRange.c1, fieldRange.c1))
-                                    fieldRange.c2 = CInt(ArrayHelper.bjd(targetRange.c2, fieldRange.c2))
+                                    fieldRange.c1 = CInt(ArrayHelper.Max(targetRange.c1, fieldRange.c1))
+                                    fieldRange.c2 = CInt(ArrayHelper.Min(targetRange.c2, fieldRange.c2))
                                 End If
                             ElseIf table.Style = CESEnum_TabStyle.hv AndAlso fld.headMark = 0 AndAlso targetRange.r2 >= fieldRange.r1 AndAlso
                                 targetRange.r1 <= fieldRange.r2 AndAlso targetRange.c2 >= fieldRange.c1 AndAlso targetRange.c1 <= fieldRange.c2 Then
-                                fieldRange.r1 = CInt(ArrayHelper.bjc(targetRange.r1, fieldRange.r1))
-                                fieldRange.r2 = CInt(ArrayHelper.bjd(targetRange.r2, fieldRange.r2))
-                                fieldRange.c1 = CInt(ArrayHelper.bjc(targetRange.c1, fieldRange.c1))
-                                fieldRange.c2 = CInt(ArrayHelper.bjd(targetRange.c2, fieldRange.c2))
+                                fieldRange.r1 = CInt(ArrayHelper.Max(targetRange.r1, fieldRange.r1))
+                                fieldRange.r2 = CInt(ArrayHelper.Min(targetRange.r2, fieldRange.r2))
+                                fieldRange.c1 = CInt(ArrayHelper.Max(targetRange.c1, fieldRange.c1))
+                                fieldRange.c2 = CInt(ArrayHelper.Min(targetRange.c2, fieldRange.c2))
                             End If
 
 
@@ -642,7 +642,7 @@ L0:
             Next
         End With
         If result.Count > 0 Then
-            tableFieldList = ArrayHelper.bjb(result, ";", ":", True)
+            tableFieldList = ArrayHelper.JoinHash(result, ";", ":", True)
         Else
             tableFieldList = ""
         End If
@@ -707,7 +707,7 @@ L0:
             Next
         End With
         If result.Count > 0 Then
-            tableFieldList = ArrayHelper.bjb(result, ";", ":", True)
+            tableFieldList = ArrayHelper.JoinHash(result, ";", ":", True)
         Else
             tableFieldList = ""
         End If

@@ -41,7 +41,7 @@ Partial Friend Class AttachmentManager
                                 isValid = True
                             End If
                         ElseIf IsNumeric(value) = True Then
-                            value = ValueConverter.bhl(value, 0, timeFmt)
+                            value = ValueConverter.F_NumToDate(value, 0, timeFmt)
                             If value IsNot Nothing AndAlso CStr(value).Length > 0 AndAlso IsDate(CDate(value)) = True Then
                                 isValid = True
                             Else
@@ -83,20 +83,20 @@ Partial Friend Class AttachmentManager
             If fldRng.sheetIdx = limitRng.sheetIdx Then
                 If tabStyle = CESEnum_TabStyle.ESTabLevel OrElse (tabStyle = CESEnum_TabStyle.ESTabBIFF AndAlso field.headMark = 1) Then
                     If limitRng.r2 >= fldRng.r1 AndAlso limitRng.r1 <= fldRng.r2 Then
-                        rowStart = ArrayHelper.bjc(limitRng.r1, fldRng.r1)
-                        rowEnd = ArrayHelper.bjd(limitRng.r2, fldRng.r2)
+                        rowStart = ArrayHelper.Max(limitRng.r1, fldRng.r1)
+                        rowEnd = ArrayHelper.Min(limitRng.r2, fldRng.r2)
                     End If
                 ElseIf tabStyle = CESEnum_TabStyle.ESTabList OrElse (tabStyle = CESEnum_TabStyle.ESTabBIFF AndAlso field.headMark = 2) Then
                     If limitRng.c2 >= fldRng.c1 AndAlso limitRng.c1 <= fldRng.c2 Then
-                        colStart = ArrayHelper.bjc(limitRng.c1, fldRng.c1)
-                        colEnd = ArrayHelper.bjd(limitRng.c2, fldRng.c2)
+                        colStart = ArrayHelper.Max(limitRng.c1, fldRng.c1)
+                        colEnd = ArrayHelper.Min(limitRng.c2, fldRng.c2)
                     End If
                 ElseIf tabStyle = CESEnum_TabStyle.ESTabBIFF AndAlso field.headMark = 0 AndAlso limitRng.r2 >= fldRng.r1 AndAlso limitRng.r1 <= fldRng.r2 AndAlso
                     limitRng.c2 >= fldRng.c1 AndAlso limitRng.c1 <= fldRng.c2 Then
-                    rowStart = ArrayHelper.bjc(limitRng.r1, fldRng.r1)
-                    rowEnd = ArrayHelper.bjd(limitRng.r2, fldRng.r2)
-                    colStart = ArrayHelper.bjc(limitRng.c1, fldRng.c1)
-                    colEnd = ArrayHelper.bjd(limitRng.c2, fldRng.c2)
+                    rowStart = ArrayHelper.Max(limitRng.r1, fldRng.r1)
+                    rowEnd = ArrayHelper.Min(limitRng.r2, fldRng.r2)
+                    colStart = ArrayHelper.Max(limitRng.c1, fldRng.c1)
+                    colEnd = ArrayHelper.Min(limitRng.c2, fldRng.c2)
                 End If
                 fldRng.SetRng(rowStart, colStart, rowEnd, colEnd, -1)
             End If
@@ -122,14 +122,14 @@ Partial Friend Class AttachmentManager
                     If field.BaseType = ESCore3.CESEnum_BaseType.ESNumber Then
                         NormalizeCellValue(cellVal, field.BaseType, isNull, False, field.TimeFmt, "")
                         If cellVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsNumeric(cellVal) Then
-                            Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), field.FldName, cellVal))
+                            Err.Raise(-1, , ResourceText.Format(ResourceText.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), field.FldName, cellVal))
                         End If
                     ElseIf field.BaseType = ESCore3.CESEnum_BaseType.ESTime Then
                         NormalizeCellValue(cellVal, field.BaseType, isNull, False, field.TimeFmt, "")
                         ' The message shows origVal because an unusable time has already been
                         ' replaced by Nothing.
                         If origVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsDate(cellVal) Then
-                            Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), field.FldName, origVal))
+                            Err.Raise(-1, , ResourceText.Format(ResourceText.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), field.FldName, origVal))
                         End If
                     ElseIf field.BaseType = ESCore3.CESEnum_BaseType.ESNote Then
                         NormalizeCellValue(cellVal, field.BaseType, isNull, False, field.TimeFmt, field.IgnoreChar)
@@ -271,11 +271,11 @@ Partial Friend Class AttachmentManager
                     If validate Then
                         If curFld.BaseType = ESCore3.CESEnum_BaseType.ESNumber Then
                             If cellVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsNumeric(cellVal) Then
-                                Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), fld.FldName, cellVal))
+                                Err.Raise(-1, , ResourceText.Format(ResourceText.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), fld.FldName, cellVal))
                             End If
                         ElseIf curFld.BaseType = ESCore3.CESEnum_BaseType.ESTime Then
                             If origVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(cellVal) AndAlso Not IsDate(cellVal) Then
-                                Err.Raise(-1, , ResourceText.cjd(ResourceText.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), fld.FldName, origVal))
+                                Err.Raise(-1, , ResourceText.Format(ResourceText.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), fld.FldName, origVal))
                             End If
                         End If
                     End If

@@ -14,13 +14,13 @@ Partial Friend Class AttachmentManager
         On Error GoTo ErrHandle
 
         If Me._isAutoRefresh = False Then
-            Me.blx(ResourceText.GetText(24615), MessageBoxIcon.Exclamation) '"打印失败：未找到系统中的表单！"
+            Me.EchoMsgInExcel(ResourceText.GetText(24615), MessageBoxIcon.Exclamation) '"打印失败：未找到系统中的表单！"
             Exit Function
         End If
 
         Dim p As PrinterSettings = New PrinterSettings
         If Not p.IsValid Then
-            Me.blx(ResourceText.GetText(28616), MessageBoxIcon.Exclamation) '"打印失败：未安装有效的打印机！"
+            Me.EchoMsgInExcel(ResourceText.GetText(28616), MessageBoxIcon.Exclamation) '"打印失败：未安装有效的打印机！"
             Exit Function
         End If
         Dim tp As XmlElement = Me.GetPageSetup()
@@ -29,7 +29,7 @@ Partial Friend Class AttachmentManager
         End If
         Dim et As XmlElement = Me.GetTemplate2()
         If et Is Nothing Then
-            Me.blx(ResourceText.GetText(28617), MessageBoxIcon.Exclamation) '"打印失败：没有指定表单打印内容！"
+            Me.EchoMsgInExcel(ResourceText.GetText(28617), MessageBoxIcon.Exclamation) '"打印失败：没有指定表单打印内容！"
             Exit Function
         End If
 
@@ -479,7 +479,7 @@ ErrHandle:
                 ' mismatch shows both sizes and returns False, which aborts printing.
                 If XmlNames.bjw(ShtIdx - 1).bkj <> CDbl(cw) OrElse XmlNames.bjw(ShtIdx - 1).bkk <> CDbl(ch) Then
                     '大小不一样
-                    Me.blx(ErrorControl.GetErrMsg(ResourceText.GetText(28623), tbname, String.Format("{0:######0.00}", CDbl(cw) / 100) & "cm x " & String.Format("{0:######0.00}", CDbl(ch) / 100) & "cm", String.Format("{0:######0.00}", XmlNames.bjw(ShtIdx - 1).bkj / 100) & "cm x " & String.Format("{0:######0.00}", XmlNames.bjw(ShtIdx - 1).bkk / 100) & "cm"), MessageBoxIcon.Exclamation)
+                    Me.EchoMsgInExcel(ErrorControl.GetErrMsg(ResourceText.GetText(28623), tbname, String.Format("{0:######0.00}", CDbl(cw) / 100) & "cm x " & String.Format("{0:######0.00}", CDbl(ch) / 100) & "cm", String.Format("{0:######0.00}", XmlNames.bjw(ShtIdx - 1).bkj / 100) & "cm x " & String.Format("{0:######0.00}", XmlNames.bjw(ShtIdx - 1).bkk / 100) & "cm"), MessageBoxIcon.Exclamation)
                     Exit Function
                 End If
             End If

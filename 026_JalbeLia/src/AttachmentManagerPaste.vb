@@ -231,7 +231,7 @@ EH:
         End Try
 
     End Function
-    Friend Function GetPictureLocalPath(ByVal BMRDthe As PictureCopier) As String
+    Friend Function GetPictureLocalPath(ByVal pictureCopier As PictureCopier) As String
         Dim sSQL As String
         Dim no As String, path As String
         Dim params As CLDBCommon.cESParams
@@ -264,15 +264,15 @@ EH:
                 ' over no as the source picture.
                 If path = "" Then
                     If rs.fields("fromNo", "") <> "" Then
-                        path = BMRDthe.SrcPicToLocal(_caseKey, rs.fields("fromNo", ""), 1)
-                        If BMRDthe.ErrNumber <> 0 Then
-                            Err.Raise(BMRDthe.ErrNumber, , BMRDthe.ErrDescription)
+                        path = pictureCopier.SrcPicToLocal(_caseKey, rs.fields("fromNo", ""), 1)
+                        If pictureCopier.ErrNumber <> 0 Then
+                            Err.Raise(pictureCopier.ErrNumber, , pictureCopier.ErrDescription)
                         End If
                     Else
                         no = rs.fields(0)
-                        path = BMRDthe.SrcPicToLocal(_caseKey, no)
-                        If BMRDthe.ErrNumber <> 0 Then
-                            Err.Raise(BMRDthe.ErrNumber, , BMRDthe.ErrDescription)
+                        path = pictureCopier.SrcPicToLocal(_caseKey, no)
+                        If pictureCopier.ErrNumber <> 0 Then
+                            Err.Raise(pictureCopier.ErrNumber, , pictureCopier.ErrDescription)
                         End If
                     End If
                 End If
