@@ -143,10 +143,7 @@ Public Class ErrorControl
     ''' Returns the source unchanged, so an empty source gives an empty caption.
     ''' </summary>
     Private Shared Function GetCaption(source As String) As String
-        Dim caption As String
-        Dim src As String = source
-        caption = src
-        Return caption
+        Return source
     End Function
 
     Public Shared Sub EchoError(obj As ICesError, Optional hwnd As Integer = 0)
@@ -187,15 +184,12 @@ Public Class ErrorControl
     End Sub
 
     Public Shared Function QuestionStyle() As MessageBoxButtons
-        Dim result As MessageBoxButtons = MessageBoxButtons.YesNo
-        Return result
+        Return MessageBoxButtons.YesNo
     End Function
 
     Public Shared Function GetErrMsgFromRes(resNum As String, defaultV As String, ParamArray params() As Object) As String
-        Dim result As String
         Dim msg As String = ResourceText.GetText(resNum, defaultV)
-        result = GetErrMsg(msg, params)
-        Return result
+        Return GetErrMsg(msg, params)
     End Function
 
     ''' <summary>
@@ -205,7 +199,6 @@ Public Class ErrorControl
     ''' param.
     ''' </summary>
     Public Shared Function GetErrMsg(errMsg As String, ParamArray params() As Object) As String
-        Dim result As String
         Dim i As Integer, upper As Integer, pos As Integer
         Dim msg As String = errMsg
         ' With no params the array is empty and its upper bound is -1, so the loop does not
@@ -221,15 +214,13 @@ Public Class ErrorControl
                 End If
             Next
         End If
-        result = msg
-        Return result
+        Return msg
     End Function
 
     ''' <summary>
     ''' Same as GetErrMsg, but values are inserted without brackets.
     ''' </summary>
     Public Shared Function GetErrMsg1(errMsg As String, ParamArray params() As Object) As String
-        Dim result As String
         Dim i As Integer, upper As Integer, pos As Integer
         Dim msg As String = errMsg
         If IsArray(params) Then
@@ -243,8 +234,7 @@ Public Class ErrorControl
                 End If
             Next
         End If
-        result = msg
-        Return result
+        Return msg
     End Function
 
     Public Shared Sub RaiseError(errNumber As Integer, errSource As String, ParamArray params() As Object)
