@@ -717,7 +717,6 @@ Public Class SettingXmlHelper
         Try
             If IO.File.Exists(m_sPath) = False Then Return Nothing
 
-            Dim xmlFilterNd As XmlNode
             Dim xmlDoc = New XmlDocument
             xmlDoc.Load(m_sPath)
             Dim xmlRoot As XmlElement = xmlDoc.DocumentElement
@@ -725,9 +724,7 @@ Public Class SettingXmlHelper
 
             If xmlUserNd Is Nothing Then Return Nothing
 
-            xmlFilterNd = xmlUserNd.SelectSingleNode("Filter[@id='" & rtId & "']")
-
-            Return xmlFilterNd
+            Return xmlUserNd.SelectSingleNode("Filter[@id='" & rtId & "']")
         Catch ex As Exception
             Return Nothing
         End Try
@@ -819,7 +816,6 @@ Public Class SettingXmlHelper
     End Sub
 
     Public Shared Function GetDeptImportConfig() As Boolean
-        Dim b As Boolean
         Dim xmlDoc = New XmlDocument
         xmlDoc.Load(m_sPath)
         Dim xmlRoot As XmlElement = xmlDoc.DocumentElement
@@ -828,8 +824,7 @@ Public Class SettingXmlHelper
         Dim xmlUserNd As XmlElement = GetUserNodeOfServerApp(xmlRoot, True)
         If xmlUserNd Is Nothing Then Return False
 
-        b = xmlUserNd.GetAttribute("DeptImportConfig") = "Cover"
-        Return b
+        Return xmlUserNd.GetAttribute("DeptImportConfig") = "Cover"
     End Function
 
     Public Shared Sub SetUserImportConfig(ByVal isCover As Boolean)
@@ -844,15 +839,13 @@ Public Class SettingXmlHelper
     End Sub
 
     Public Shared Function GetUserImportConfig() As Boolean
-        Dim b As Boolean
         Dim xmlDoc = New XmlDocument
         xmlDoc.Load(m_sPath)
         Dim xmlRoot As XmlElement = xmlDoc.DocumentElement
         Dim xmlUserNd As XmlElement = GetUserNodeOfServerApp(xmlRoot, True)
         If xmlUserNd Is Nothing Then Return False
 
-        b = xmlUserNd.GetAttribute("UserImportConfig") = "Cover"
-        Return b
+        Return xmlUserNd.GetAttribute("UserImportConfig") = "Cover"
     End Function
 
     Public Shared Sub ResetDefaultCloseOption()

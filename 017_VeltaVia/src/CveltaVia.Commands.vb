@@ -390,7 +390,6 @@ ErrorHandler:
     Private Function ShowForm_SelectTmpToFill(ByRef rtId As String, ByRef rtName As String) As Boolean
         Try
             Dim tmps As New cTmps
-            Dim bRet As Boolean
             tmps = SimpleQry.GetTmps(g_newConnState.loginInfo.userId, g_newConnState.loginInfo.agentId, True) '获取人员的模板
             ' With no templates for this user, a message is shown and no dialog opens.
             If tmps.Count = 0 Then
@@ -405,9 +404,7 @@ ErrorHandler:
                 strRecentFillTmps = Split(strRecentFillTmps, vbLf, , CompareMethod.Text)(0)
             End If
 
-            bRet = CMControl.ShowForm_SelectTmpToFill(tmps, strRecentFillTmps, rtId, rtName, False)
-
-            Return bRet
+            Return CMControl.ShowForm_SelectTmpToFill(tmps, strRecentFillTmps, rtId, rtName, False)
         Catch ex As Exception
             ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, ex.Message, "", True)
             Return False

@@ -20,7 +20,6 @@ Partial Friend Class XlCaseBook
     '这样的设计可以体现出不同用户可以定义不同的纸张名字，同时名字可能会长（200多的字符，浪费磁盘空间），但只要在一个文件中仅一个代码（序号）
     '来代表同一个名字（即使不同名，但用户的意思是一样的，代码一样，所以体现用户的输入风格），这样节省磁盘
     Private Function Print_verifyPaperName(ByVal oPrintProp As XmlElement) As Boolean
-        Dim Res As Boolean = False
         Dim bExist As Boolean
         Dim axct As Integer
         Dim elPaper As XmlElement
@@ -73,9 +72,7 @@ Partial Friend Class XlCaseBook
         Next
 
         ' Also True when there are no printer nodes at all.
-        Res = True
-
-        Return Res
+        Return True
     End Function
 
 #End Region

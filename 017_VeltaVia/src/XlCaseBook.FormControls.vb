@@ -388,15 +388,13 @@ Partial Friend Class XlCaseBook
     ''' The caller owns the returned recordset and must dispose of it.
     ''' </summary>
     Private Function GetFormControl() As CLDBCommon.IESRecordset
-        Dim rs As CLDBCommon.IESRecordset
         Dim sSql As String
         Dim params As CLDBCommon.cESParams
 
         params = New CLDBCommon.cESParams()
         params.SetText(0, "kk", m_sKk, False, False, Nothing)
         sSql = "select stdId,ct,maxOfRow,rtfId,data from case_formcontrol where kk=?"
-        rs = m_oDbaLocal.ExecQuery(sSql, params, Nothing)
-        Return rs
+        Return m_oDbaLocal.ExecQuery(sSql, params, Nothing)
     End Function
     ' add for 公式控件的运用
     Friend Sub SetFormControlValue()

@@ -188,7 +188,6 @@ Partial Friend Class frmDgn_Tables
         End If
         Dim fontClass As modFldFormat.CESEnum_FontClass
 
-        Dim strOut As String = ""
         Dim oDOM As System.Xml.XmlDocument
         Dim oNode As System.Xml.XmlElement
 
@@ -196,9 +195,7 @@ Partial Friend Class frmDgn_Tables
         oDOM.LoadXml(xml)
         oNode = CType(oDOM.SelectSingleNode("TableElement/Param"), System.Xml.XmlElement)
         fontClass = CInt(oNode.GetAttribute("FontClass"))
-        strOut = GetFontClassName(fontClass)
-
-        Return strOut
+        Return GetFontClassName(fontClass)
     End Function
 
 #End Region

@@ -53,7 +53,6 @@ Public Class userDisplayCols
     ''' id 0.
     ''' </summary>
     Friend Shared Function GetColName(ByVal col As String) As String
-        Dim sName As String
         Dim lName As Integer
 
         Select Case UCase(col)
@@ -118,9 +117,7 @@ Public Class userDisplayCols
                 lName = 0
         End Select
 
-        sName = ResourceControl.LoadResString(lName)
-
-        Return sName
+        Return ResourceControl.LoadResString(lName)
 
     End Function
 

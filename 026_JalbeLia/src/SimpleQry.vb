@@ -277,10 +277,9 @@ Module SimpleQry
     ''' Does not throw. The repository's Boolean is returned as is.
     ''' </summary>
     Public Function CheckDtExists(ByVal dtName As String) As Boolean
-        Dim oRepo As New ESDBTableRepo, boolExists As Boolean
+        Dim oRepo As New ESDBTableRepo
         oRepo.Connect(g_newConnState)
-        boolExists = oRepo.CheckDtExist(dtName)
-        Return boolExists
+        Return oRepo.CheckDtExist(dtName)
     End Function
 
     Public Function GetDBTables(filter As CESType_FilterTable, Optional ByVal withFlds As Boolean = True, _
@@ -301,10 +300,9 @@ Module SimpleQry
     ''' Does not throw. The repository's Boolean is returned as is.
     ''' </summary>
     Public Function CheckCanUseOpenquery(ByVal dts As ESDBTables) As Boolean
-        Dim oRepo As New ESDBTableRepo, bOK As Boolean
+        Dim oRepo As New ESDBTableRepo
         oRepo.Connect(g_newConnState)
-        bOK = oRepo.CheckCanUseOpenquery(dts)
-        Return bOK
+        Return oRepo.CheckCanUseOpenquery(dts)
     End Function
 
     Public Function GetCaxTablesFromXml(caxXml As String) As ESDBTables

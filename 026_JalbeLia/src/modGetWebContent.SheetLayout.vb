@@ -8,7 +8,6 @@ Partial Module modGetWebContent
 
         ' Returns True only when every pa child passes. Any formula mismatch or partly-formula
         ' area exits early with the default False.
-        Dim blen As Boolean = False
         Dim r1 As Integer = rcNode.GetAttribute("r1")
         Dim c1 As Integer = rcNode.GetAttribute("c1")
         Dim n As Integer
@@ -187,8 +186,7 @@ nextrc2:
             End If
 
         Next
-        blen = True
-        Return blen
+        Return True
     End Function
 
     ''' <summary>
