@@ -253,8 +253,7 @@ Partial Public Class g_clientTool
     End Sub
     ''' <summary>自动更新前关闭</summary>
     Public Shared Function oleCloseBeforeUpdate(ByVal appid As Integer, Optional ByVal closeAll As Boolean = True) As Integer
-        Dim ret As Integer = clsConstValue.OP_SUCCEED
-        Return ret
+        Return clsConstValue.OP_SUCCEED
     End Function
 
     ''' <summary>

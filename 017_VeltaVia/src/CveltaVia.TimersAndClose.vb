@@ -417,8 +417,7 @@ Partial Public Class CveltaVia
     End Sub
 
     Public Function FileInBooks(ByVal fileName As String) As Boolean
-        Dim bExist As Boolean = m_oBooks.Exists(fileName)
-        Return bExist
+        Return m_oBooks.Exists(fileName)
     End Function
 
     ''' <summary>

@@ -635,8 +635,7 @@ Partial Friend Class XlCaseBook
     ''' </summary>
     Public Function UpdStack() As String
         If m_oUpdStack.Count > 0 Then
-            Dim str = Newtonsoft.Json.JsonConvert.SerializeObject(m_oUpdStack)
-            Return str
+            Return Newtonsoft.Json.JsonConvert.SerializeObject(m_oUpdStack)
         End If
         Return ""
     End Function

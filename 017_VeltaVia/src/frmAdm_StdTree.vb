@@ -527,9 +527,7 @@ L2:
     End Sub
 
     Private Function AllNodes() As String
-        Dim sNodes As String = ""
-
-        Return sNodes
+        Return ""
     End Function
     Private Sub frmAdm_StdTree_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         On Error GoTo L1

@@ -9,8 +9,7 @@ Public Class ErrorControl
     ''' &amp; "a", and an empty stack gives itm alone.
     ''' </summary>
     Public Shared Function Push(itm As String, stack As String) As String
-        Dim result As String = itm & IIf(stack = "", "", vbCrLf & stack).ToString()
-        Return result
+        Return itm & IIf(stack = "", "", vbCrLf & stack).ToString()
     End Function
 
     Public Shared Sub AssignErr(errInfo As CesError, errNumber As Integer, errPara As String, errSource As String)
@@ -18,8 +17,7 @@ Public Class ErrorControl
     End Sub
 
     Public Shared Function EchoError(errNumber As Integer, Optional errDesc As String = "", Optional errSource As String = "", Optional notLogout As Boolean = True, Optional hwnd As Integer = 0) As Boolean
-        Dim result As Boolean = EchoError(hwnd, errNumber, errDesc, errSource, notLogout, False)
-        Return result
+        Return EchoError(hwnd, errNumber, errDesc, errSource, notLogout, False)
     End Function
 
     Public Shared Function EchoError(hwnd As Integer, errNumber As Integer, Optional errDesc As String = "", Optional errSource As String = "", Optional notLogout As Boolean = True, Optional isTopMost As Boolean = False) As Boolean
@@ -64,66 +62,54 @@ Public Class ErrorControl
     End Function
 
     Public Shared Function EchoMsg(msg As String) As DialogResult
-        Dim result As DialogResult = EchoMsg(msg, "")
-        Return result
+        Return EchoMsg(msg, "")
     End Function
 
     Public Shared Function EchoMsg(hwnd As Integer, msg As String) As DialogResult
-        Dim result As DialogResult = EchoMsg(hwnd, msg, "")
-        Return result
+        Return EchoMsg(hwnd, msg, "")
     End Function
 
     Public Shared Function EchoMsg(msg As String, isExclamation As Boolean) As DialogResult
-        Dim result As DialogResult = EchoMsg(msg, isExclamation, "")
-        Return result
+        Return EchoMsg(msg, isExclamation, "")
     End Function
 
     Public Shared Function EchoMsg(hwnd As Integer, msg As String, isExclamation As Boolean) As DialogResult
-        Dim result As DialogResult = EchoMsg(hwnd, msg, isExclamation, "")
-        Return result
+        Return EchoMsg(hwnd, msg, isExclamation, "")
     End Function
 
     Public Shared Function EchoMsg(msg As String, source As String) As DialogResult
         ' Overloads without an icon or buttons use OK with Asterisk.
-        Dim result As DialogResult = EchoMsg(0, msg, MessageBoxButtons.OK, source, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
-        Return result
+        Return EchoMsg(0, msg, MessageBoxButtons.OK, source, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
     End Function
 
     Public Shared Function EchoMsg(hwnd As Integer, msg As String, source As String) As DialogResult
-        Dim result As DialogResult = EchoMsg(hwnd, msg, MessageBoxButtons.OK, source, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
-        Return result
+        Return EchoMsg(hwnd, msg, MessageBoxButtons.OK, source, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
     End Function
 
     Public Shared Function EchoMsg(msg As String, isExclamation As Boolean, source As String) As DialogResult
-        Dim result As DialogResult = EchoMsg(0, msg, MessageBoxButtons.OK, source, CType(IIf(isExclamation, MessageBoxIcon.Exclamation, MessageBoxIcon.Asterisk), MessageBoxIcon), MessageBoxDefaultButton.Button1)
-        Return result
+        Return EchoMsg(0, msg, MessageBoxButtons.OK, source, CType(IIf(isExclamation, MessageBoxIcon.Exclamation, MessageBoxIcon.Asterisk), MessageBoxIcon), MessageBoxDefaultButton.Button1)
     End Function
 
     Public Shared Function EchoMsg(hwnd As Integer, msg As String, isExclamation As Boolean, source As String) As DialogResult
-        Dim result As DialogResult = EchoMsg(hwnd, msg, MessageBoxButtons.OK, source, CType(IIf(isExclamation, MessageBoxIcon.Exclamation, MessageBoxIcon.Asterisk), MessageBoxIcon), MessageBoxDefaultButton.Button1)
-        Return result
+        Return EchoMsg(hwnd, msg, MessageBoxButtons.OK, source, CType(IIf(isExclamation, MessageBoxIcon.Exclamation, MessageBoxIcon.Asterisk), MessageBoxIcon), MessageBoxDefaultButton.Button1)
     End Function
 
     Public Shared Function EchoMsg(msg As String, buttons As MessageBoxButtons) As DialogResult
-        Dim result As DialogResult = EchoMsg(msg, buttons, "")
-        Return result
+        Return EchoMsg(msg, buttons, "")
     End Function
 
     Public Shared Function EchoMsg(msg As String, buttons As MessageBoxButtons, defaultButton As MessageBoxDefaultButton) As DialogResult
-        Dim result As DialogResult = EchoMsg(msg, buttons, "", MessageBoxIcon.Question, defaultButton)
-        Return result
+        Return EchoMsg(msg, buttons, "", MessageBoxIcon.Question, defaultButton)
     End Function
 
     Public Shared Function EchoMsg(msg As String, buttons As MessageBoxButtons, source As String) As DialogResult
         ' Overloads with buttons but no icon use Question and make the second button the
         ' default, so Enter picks No for YesNo.
-        Dim result As DialogResult = EchoMsg(0, msg, buttons, source, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
-        Return result
+        Return EchoMsg(0, msg, buttons, source, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
     End Function
 
     Public Shared Function EchoMsg(msg As String, buttons As MessageBoxButtons, source As String, icon As MessageBoxIcon, defaultButton As MessageBoxDefaultButton) As DialogResult
-        Dim result As DialogResult = EchoMsg(0, msg, buttons, source, icon, defaultButton)
-        Return result
+        Return EchoMsg(0, msg, buttons, source, icon, defaultButton)
     End Function
 
     Public Shared Function EchoMsg(hwnd As Integer, msg As String, buttons As MessageBoxButtons, source As String, icon As MessageBoxIcon, defaultButton As MessageBoxDefaultButton) As DialogResult
