@@ -191,10 +191,10 @@ Friend Class frmDgn_FldHpl
 		' only the first row is seeded with the current field.
 		With grdPara
 			.RowCount = .RowCount + 1
-			.Text(.RowCount - 1, 2) = "="
+			.Text(.RowCount - 1, CESEnum_GrdCol.Op) = "="
 			If .RowCount = 1 Then
-                .Text(0, 1) = m_oRt.Name & "：：" & m_oRf.Name
-                .Text(0, 4) = m_oRf.Id
+                .Text(0, CESEnum_GrdCol.FromFldName) = m_oRt.Name & "：：" & m_oRf.Name
+                .Text(0, CESEnum_GrdCol.FromFld) = m_oRf.Id
 			End If
 		End With
 	End Sub
@@ -232,7 +232,7 @@ Friend Class frmDgn_FldHpl
 				For i = 0 To grdPara.RowCount - 1
 					' Every grid row is written, even rows with empty cells, as
 					' "paramName::fromId" joined by "&", e.g. "user::F12&dept::F15".
-					.LinkPara = .LinkPara & IIf(.LinkPara = "", grdPara.Text(i, 3) & "::" & grdPara.Text(i, 4), "&" & grdPara.Text(i, 3) & "::" & grdPara.Text(i, 4))
+					.LinkPara = .LinkPara & IIf(.LinkPara = "", grdPara.Text(i, CESEnum_GrdCol.ToFldName) & "::" & grdPara.Text(i, CESEnum_GrdCol.FromFld), "&" & grdPara.Text(i, CESEnum_GrdCol.ToFldName) & "::" & grdPara.Text(i, CESEnum_GrdCol.FromFld))
 				Next 
 			End With
 			fs.Add(f)
@@ -294,11 +294,11 @@ ErrHandle:
 			With grdPara
 				For i = 0 To iRow - 1
 					' Rows missing either field id are left out.
-					If .Text(i, 5) <> "" And .Text(i, 4) <> "" Then
+					If .Text(i, CESEnum_GrdCol.ToFld) <> "" And .Text(i, CESEnum_GrdCol.FromFld) <> "" Then
                         ' Template links store "toId::fromId", while URL links keep only the ToFld
                         ' id. With open type 3, the match and fill flags follow as 1 or 0, e.g.
                         ' "F9::F2;1;0". Items are joined with "&".
-                        tmpPara = IIf(linkType = Enum_LinkType.eEdCel_ToUrl, .Text(i, 5), .Text(i, 5) & "::" & .Text(i, 4))
+                        tmpPara = IIf(linkType = Enum_LinkType.eEdCel_ToUrl, .Text(i, CESEnum_GrdCol.ToFld), .Text(i, CESEnum_GrdCol.ToFld) & "::" & .Text(i, CESEnum_GrdCol.FromFld))
                         If cboOpenType.ItemData = 3 Then
                             ' EditedFormattedValue includes a tick the user has not committed yet.
                             tmpPara = tmpPara & ";" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Match)), 1, 0) & ";" & IIf(CBool(grdPara.EditedFormattedValue(i, CESEnum_GrdCol.Fill)), 1, 0)
@@ -443,7 +443,7 @@ ErrHandle:
         If cboLinkType.ItemData = Enum_LinkType.eEdCel_ToTmp_RowCol Then
             bMltSelOrder = True
             For idx = 0 To grdTmp.RowCount - 1
-                Call PubFunc.AppItemToList(grdTmp.Text(idx, 1), tIds, ",", False)
+                Call PubFunc.AppItemToList(grdTmp.Text(idx, CESEnum_GrdTmpCol.RtId), tIds, ",", False)
             Next
 
         Else
@@ -465,7 +465,7 @@ ErrHandle:
         Next
         ' m_bQry follows the first row's template. RowColChange then reloads it for the current
         ' row.
-        currTmpId = grdTmp.Text(0, 1)
+        currTmpId = grdTmp.Text(0, CESEnum_GrdTmpCol.RtId)
         m_bQry = m_oTmps.Item(currTmpId).QryOnly
 		Call RowColChange()
 ExitHandle:
@@ -486,7 +486,7 @@ ErrHandle:
 		For i = grdTmp.RowCount - 1 To 0 Step - 1
             ' Both sides are wrapped in commas, so an id matches only as a whole item. With ids
             ' "5,12", a row with id "1" is removed, since ",1," is not in ",5,12,".
-            If InStr(1, "," + rtIds + ",", "," + grdTmp.Text(i, 1) + ",") <= 0 Then
+            If InStr(1, "," + rtIds + ",", "," + grdTmp.Text(i, CESEnum_GrdTmpCol.RtId) + ",") <= 0 Then
                 grdTmp.Rows.RemoveAt(i)
             End If
         Next
@@ -734,7 +734,7 @@ ErrHandle:
                     ' ChgLinkOpCond on save.
                     grdTmp.SetRow(i - 1, ml.LinkRtId, ml.LinkRtName, ml.OpCond, ml.LinkPara, CStr(ml.LinkEditMode), IIf(ml.LinkIgnoreFill, "允许转入对象已有数据", "默认模板填入之前数据"), "D", IIf(ml.CheckAuth, "允许", "禁止"))
 					' txtUrl shows the template names joined with ";".
-					tUrl = tUrl & IIf(tUrl = "", grdTmp.Text(i - 1, 2), ";" & grdTmp.Text(i - 1, 2))
+					tUrl = tUrl & IIf(tUrl = "", grdTmp.Text(i - 1, CESEnum_GrdTmpCol.RtName), ";" & grdTmp.Text(i - 1, CESEnum_GrdTmpCol.RtName))
 				Next 
 				If grdTmp.RowCount > 0 Then
 					Call RowColChange()

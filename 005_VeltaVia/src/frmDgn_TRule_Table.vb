@@ -169,14 +169,14 @@ Friend Class frmDgn_TRule_Table
     Private Sub IfDelJoin()
         Dim Text11 As String
         Dim XI As Integer
-        Text11 = grdYtables.Text(grdYtables.CurrentRowIndex, 1)
+        Text11 = grdYtables.Text(grdYtables.CurrentRowIndex, CESEnum_grdTablesCol.DispName)
         If Text11 = "" Then
             Exit Sub
         End If
         ' The loop runs backwards so that RemoveAt does not shift rows that have not been visited
         ' yet.
         For XI = grd.RowCount - 1 To 0 Step -1
-            If grd.Text(XI, 1) = Text11 Or grd.Text(XI, 4) = Text11 Then
+            If grd.Text(XI, CESEnum_GrdCol.GrdColT1) = Text11 Or grd.Text(XI, CESEnum_GrdCol.GrdColT2) = Text11 Then
                 grd.Rows.RemoveAt(XI)
             End If
         Next
@@ -259,7 +259,7 @@ Friend Class frmDgn_TRule_Table
             Elm = Xml.CreateElement("Join")
             ' One element is written per row, for example <Join Tab="T1.F1" OP="=" Tab2="T2.F2"
             ' IsCax="0" IsCax2="1"/> inside <Joins>.
-            Elm.SetAttribute("Tab", grd.Text(xI, 1) & "." & grd.Text(xI, CESEnum_GrdCol.GrdColF1))
+            Elm.SetAttribute("Tab", grd.Text(xI, CESEnum_GrdCol.GrdColT1) & "." & grd.Text(xI, CESEnum_GrdCol.GrdColF1))
             Elm.SetAttribute("OP", grd.Text(xI, CESEnum_GrdCol.GrdColOP))
             Elm.SetAttribute("Tab2", grd.Text(xI, CESEnum_GrdCol.GrdColT2) & "." & grd.Text(xI, CESEnum_GrdCol.GrdColF2))
 
@@ -510,7 +510,7 @@ errTrap_Renamed:
         If iRow > 0 Then
             Dim Arr As New ArrayList
             For I = 0 To iRow - 1
-                Arr.Add(New CboItem(grdYtables.Text(I, 1)))
+                Arr.Add(New CboItem(grdYtables.Text(I, CESEnum_grdTablesCol.DispName)))
             Next
             grd.SetDropDown(CESEnum_GrdCol.GrdColT1, Arr)
             grd.SetDropDown(CESEnum_GrdCol.GrdColT2, Arr)
@@ -677,7 +677,7 @@ errTrap_Renamed:
 
         With g2
             .RowCount = .RowCount + 1
-            .SetRow(.RowCount - 1, g1.Text(g1.CurrentRowIndex, 1), g1.Text(g1.CurrentRowIndex, 2), g1.Text(g1.CurrentRowIndex, 3))
+            .SetRow(.RowCount - 1, g1.Text(g1.CurrentRowIndex, CESEnum_grdTablesCol.DispName), g1.Text(g1.CurrentRowIndex, CESEnum_grdTablesCol.IsCax), g1.Text(g1.CurrentRowIndex, CESEnum_grdTablesCol.RealName))
         End With
         g1.Rows.RemoveAt(g1.CurrentRowIndex)
     End Sub
@@ -979,10 +979,10 @@ errTrap_Renamed:
         ' Column 2 takes its fields from the table in column 1, and any other popup column takes
         ' them from column 4.
         If e.ColumnIndex = 2 Then
-            dtName = grd.Text(e.RowIndex, 1)
+            dtName = grd.Text(e.RowIndex, CESEnum_GrdCol.GrdColT1)
 
         Else
-            dtName = grd.Text(e.RowIndex, 4)
+            dtName = grd.Text(e.RowIndex, CESEnum_GrdCol.GrdColT2)
         End If
 
         If String.IsNullOrEmpty(dtName) Then Exit Sub

@@ -234,10 +234,10 @@ L1:
 		Dim i As Integer
 		For i = 0 To grdDepend.RowCount - 1
 			If grdDepend.Checked(i) Then
-				grdDepend.Text(i, 2) = ClearSpecChar(grdDepend.Text(i, 2))
+				grdDepend.Text(i, CESEnum_TmpCol.RtName) = ClearSpecChar(grdDepend.Text(i, CESEnum_TmpCol.RtName))
 				
-				sSubRtno = ClearSpecChar(grdDepend.Text(i, 1))
-				grdDepend.Text(i, 1) = sSubRtno
+				sSubRtno = ClearSpecChar(grdDepend.Text(i, CESEnum_TmpCol.RtNo))
+				grdDepend.Text(i, CESEnum_TmpCol.RtNo) = sSubRtno
 				If ItemExists(sSubRtno, m_sTmpNos, ".") Then
 					grdDepend.SelectedRow(i)
 					Call RaiseError(52968, "", sSubRtno)
@@ -245,8 +245,8 @@ L1:
 				
 				Call AppItemToList(sSubRtno, m_sTmpNos, ".", False)
 				
-				sRepName = sRepName & vbCrLf & grdDepend.Text(i, 2)
-				sRepNo = sRepNo & vbCrLf & sSubRtno & vbLf & grdDepend.Text(i, 2)
+				sRepName = sRepName & vbCrLf & grdDepend.Text(i, CESEnum_TmpCol.RtName)
+				sRepNo = sRepNo & vbCrLf & sSubRtno & vbLf & grdDepend.Text(i, CESEnum_TmpCol.RtName)
 			End If
 		Next 
 		'图档组验证
@@ -329,7 +329,7 @@ L0:
 			iCount = iCount + 1
 			If iCount <> 1 Then
 				For i = 0 To grdDepend.RowCount - 1
-					If grdDepend.Text(i, 2) = oTmpNode.GetAttribute("name") Then
+					If grdDepend.Text(i, CESEnum_TmpCol.RtName) = oTmpNode.GetAttribute("name") Then
 						If grdDepend.Checked(i) Then
 							The_Count = The_Count + 1
 							If The_Count = 1 Then AddImportResult(ResourceControl.LoadResString(33508))
@@ -338,7 +338,7 @@ L0:
 							oTmpNode1 = oTmpNode.SelectSingleNode("TmpProp")
 							' The number in grid column 1, which the user may have edited,
 							' replaces the exported number before the template is saved.
-							oTmpNode1.SetAttribute("rtNo", grdDepend.Text(i, 1))
+							oTmpNode1.SetAttribute("rtNo", grdDepend.Text(i, CESEnum_TmpCol.RtNo))
 							If getNodeAttr(oTmpNode, "type", "") = "1" Then
 								sTmpId = ImportTmpFileWord(oTmpNode)
 							Else
@@ -409,7 +409,7 @@ L0:
 			iCount = iCount + 1
 			If iCount > 1 Then
 				For i = 0 To grdDepend.RowCount - 1
-					If grdDepend.Text(i, 2) = oTmpNode.GetAttribute("name") AndAlso grdDepend.Checked(i) Then
+					If grdDepend.Text(i, CESEnum_TmpCol.RtName) = oTmpNode.GetAttribute("name") AndAlso grdDepend.Checked(i) Then
 						bImported = True
 						Exit For
 					End If

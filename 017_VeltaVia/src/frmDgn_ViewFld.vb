@@ -294,7 +294,7 @@ ErrProc:
                     ' Column 2 is the field-name column and takes the text after the first dot,
                     ' for example "T1.Code" gives "Code". An expression without a dot leaves the
                     ' name unchanged.
-                    Me.grd.Text(e.RowIndex, 2) = spExp(1)
+                    Me.grd.Text(e.RowIndex, CESEnum_GrdCol.Fld) = spExp(1)
                 End If
 
             End If

@@ -75,7 +75,7 @@ EchoError_Renamed:
     Private Sub SetAciToGrd_(ByVal r As Integer, ByVal aci As CESType_WFSelfAci)
         ' Column 3 is DeptNames here. User rows (AuthBy 1) cannot change their departments, which
         ' grd_popup also enforces.
-        Me.grd.CellReadonly(r, 3) = (aci.AuthBy = 1)
+        Me.grd.CellReadonly(r, CESEnum_GrdCol.DeptNames) = (aci.AuthBy = 1)
         With Me.grd
             ' An empty DeptNames shows the "not specified" text. btnOk decides scope from DeptIds,
             ' so that text is never saved back.

@@ -171,7 +171,7 @@ Public Class frmRun_PopFiles
         Dim ss = SelectFileDlg(m_Filter, "", True, "", Windows.Forms.DialogResult.OK, True)
         Dim newfiles As New List(Of String)
         For i As Integer = 0 To grd.Rows.Count - 1
-            newfiles.Add(grd.Text(i, 2))
+            newfiles.Add(grd.Text(i, CESEnum_Col.Name))
         Next
         If Not String.IsNullOrEmpty(ss) Then
             For Each item In ss.Split("|")
@@ -180,8 +180,8 @@ Public Class frmRun_PopFiles
                 ' row.
                 If newfiles.Contains(IO.Path.GetFileName(item)) Then
                     For i As Integer = 0 To grd.Rows.Count - 1
-                        If grd.Text(i, 2) = IO.Path.GetFileName(item) Then
-                            grd.Text(i, 1) = item
+                        If grd.Text(i, CESEnum_Col.Name) = IO.Path.GetFileName(item) Then
+                            grd.Text(i, CESEnum_Col.Path) = item
                             Exit For
                         End If
                     Next
@@ -207,8 +207,8 @@ Public Class frmRun_PopFiles
             Return
         End If
         For i As Integer = 0 To grd.Rows.Count - 1
-            files.Add(grd.Text(i, 1))
-            names &= IO.Path.GetFileName(grd.Text(i, 1)) & ","
+            files.Add(grd.Text(i, CESEnum_Col.Path))
+            names &= IO.Path.GetFileName(grd.Text(i, CESEnum_Col.Path)) & ","
         Next
         tip = String.Format("等{0}个文件。", files.Count)
         names = names.Trim(",")

@@ -254,9 +254,9 @@ ErrHandler:
             For i = 0 To Me.grdBUsers.SelectedRows.Count - 1
                 ' Wrapping both sides in ";" keeps "Li" from matching "Lin". The duplicate check
                 ' is by user name (column 3), not by id.
-                If InStr(";" & sTmp & ";", ";" & Me.grdBUsers.Text(Me.grdBUsers.SelectedRows(CInt(i)).Index, 3) & ";") = 0 Then
+                If InStr(";" & sTmp & ";", ";" & Me.grdBUsers.Text(Me.grdBUsers.SelectedRows(CInt(i)).Index, Enum_grdCol.GrdColUserName) & ";") = 0 Then
                     .RowCount = .RowCount + 1
-                    .SetRow(.RowCount - 1, Me.grdBUsers.Text(Me.grdBUsers.SelectedRows(CInt(i)).Index, 1), Me.grdBUsers.Text(Me.grdBUsers.SelectedRows(CInt(i)).Index, 3))
+                    .SetRow(.RowCount - 1, Me.grdBUsers.Text(Me.grdBUsers.SelectedRows(CInt(i)).Index, Enum_grdCol.GrdColId), Me.grdBUsers.Text(Me.grdBUsers.SelectedRows(CInt(i)).Index, Enum_grdCol.GrdColUserName))
                 End If
             Next
         End With
@@ -274,7 +274,7 @@ ErrHandler:
         With Me.grdYUsers
             .RowCount = Me.grdBUsers.RowCount
             For i = 0 To .RowCount - 1
-                Me.grdYUsers.SetRow(i, Me.grdBUsers.Text(i, 1), Me.grdBUsers.Text(i, 3))
+                Me.grdYUsers.SetRow(i, Me.grdBUsers.Text(i, Enum_grdCol.GrdColId), Me.grdBUsers.Text(i, Enum_grdCol.GrdColUserName))
             Next
         End With
     End Sub
