@@ -544,7 +544,7 @@ ErrHandle:
 
         If linkRtId <> "" Then
             rtRepo.Connect(g_newConnState, "", "")
-            stFlt.Style = 1
+            stFlt.Style = CESEnum_TabStyle.simple
             stFlt.RtId = linkRtId
             rtFs = rtRepo.GetAll(stFlt, True, False)
             If rtFs Is Nothing Then Err.Raise(rtRepo.ErrNumber, , rtRepo.ErrDescription)
@@ -674,7 +674,7 @@ ErrHandle:
             tmpName = rt.Name
 			' m_hFlds, the source list, holds the fields of tables whose Style is 1 and of the
 			' current table. A repeated id raises and skips the rest of Load.
-			If rt.Style = 1 Or rt.Id = m_oRt.Id Then
+			If rt.Style = CESEnum_TabStyle.simple Or rt.Id = m_oRt.Id Then
 				For i = 0 To j - 1
 					m_hFlds.Add(rt.Fields.Item(i).Id, tmpName & "::" & rt.Fields.Item(i).Name)
 				Next 

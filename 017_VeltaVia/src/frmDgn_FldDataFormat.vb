@@ -204,7 +204,7 @@ ErrHandler:
         Me.tvClass.AddNode(1, GetFontClassName(CESEnum_FontClass.Normal))
 
         ' For these base types only the plain category is offered.
-        If m_oRf.BaseType <> 7 AndAlso m_oRf.BaseType <> 6 AndAlso m_oRf.BaseType <> 11 Then
+        If m_oRf.BaseType <> CESEnum_BaseType.esBaseTypeLink AndAlso m_oRf.BaseType <> CESEnum_BaseType.esBaseTypePic AndAlso m_oRf.BaseType <> CESEnum_BaseType.esBaseTypeFpTmp Then
             Me.tvClass.AddNode(2, GetFontClassName(CESEnum_FontClass.Numerial))
             Me.tvClass.AddNode(3, GetFontClassName(CESEnum_FontClass.DateTime))
             Me.tvClass.AddNode(4, GetFontClassName(CESEnum_FontClass.Time))
@@ -249,9 +249,9 @@ ErrHandler:
         Me.cboAlign.Items.Add(GetFontAlignName(CESEnum_FontAlign.MiddleRight))
 
         ' The indices follow the item order above: 0 left, 1 centre, 2 right.
-        If m_oRf.BaseType = 1 Then
+        If m_oRf.BaseType = CESEnum_BaseType.esBaseTypeNum Then
             Me.cboAlign.SelectedIndex = 2
-        ElseIf m_oRf.BaseType = 7 OrElse m_oRf.BaseType = 6 Then
+        ElseIf m_oRf.BaseType = CESEnum_BaseType.esBaseTypeLink OrElse m_oRf.BaseType = CESEnum_BaseType.esBaseTypePic Then
             Me.cboAlign.SelectedIndex = 1
         Else
             Me.cboAlign.SelectedIndex = 0

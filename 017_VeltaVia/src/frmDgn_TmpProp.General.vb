@@ -564,7 +564,7 @@ Partial Public Class frmDgn_TmpProp
         oFilter = New CESType_FilterRtTable
         With oFilter
             .RtId = m_oTmp.RtId
-            .Style = 1
+            .Style = CESEnum_TabStyle.simple
             .CreatedOnly = True
         End With
 

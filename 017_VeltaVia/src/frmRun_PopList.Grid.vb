@@ -47,10 +47,10 @@ Partial Friend Class frmRun_PopList
 			End If
 			' Fields of base type 6 or 7 are gathered here. Their columns are made editable below
 			' so the pop button editor can appear.
-			If oFld.BaseType = 6 Then
+			If oFld.BaseType = CESEnum_BaseType.esBaseTypePic Then
 				sPicFlds = sPicFlds & oFld.FldName & ""
 			End If
-			If oFld.BaseType = 7 Then
+			If oFld.BaseType = CESEnum_BaseType.esBaseTypeLink Then
 				sPicFlds = sPicFlds & oFld.FldName & ""
 			End If
 			oFld = Nothing

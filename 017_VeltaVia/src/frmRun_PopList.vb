@@ -98,7 +98,7 @@ Partial Friend Class frmRun_PopList
             ' field 2 is ListFld(1) and grid column 3.
             For j = lLow To iTotalNum
                 curListFld = m_oList.ListFld(j - 1)
-                If Not curListFld.Hidden And curListFld.DispTotal And curListFld.BaseType = 1 Then
+                If Not curListFld.Hidden And curListFld.DispTotal And curListFld.BaseType = CESEnum_BaseType.esBaseTypeNum Then
                     iTotalCols = iTotalCols + 1
                     ' Headers are captured only while reading the first selected row. With no
                     ' selected rows, iTotalCols stays 0 and only the row count is shown.
