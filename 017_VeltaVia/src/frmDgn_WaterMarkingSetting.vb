@@ -99,7 +99,7 @@ Public Class frmDgn_WaterMarkingSetting
 
     Private Sub btnFontColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFontColor.Click
         Dim colorSet As New ColorDialog
-        If colorSet.ShowDialog() = 1 Then
+        If colorSet.ShowDialog() = DialogResult.OK Then
             Me.btnFontColor.BackColor = colorSet.Color
         End If
         colorSet.Dispose()
