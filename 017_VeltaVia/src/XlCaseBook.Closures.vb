@@ -19,8 +19,8 @@ Partial Friend Class XlCaseBook : Inherits XlBook
         Public Table As XlTable
         Public Book As XlCaseBook
 
-        Public Sub Callback(ByVal a0 As Object)
-            ' The argument a0 is ignored. The delegate's Invoke runs Run synchronously on the
+        Public Sub Callback(ByVal state As Object)
+            ' The state argument is ignored. The delegate's Invoke runs Run synchronously on the
             ' calling thread, so DelRngR1, DelRngR2, RcFlag, Table and Book must all be set before Callback is called.
             Dim d As New Action(AddressOf Run)
             d.Invoke()
