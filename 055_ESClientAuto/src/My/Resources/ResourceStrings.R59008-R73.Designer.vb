@@ -5,1729 +5,1729 @@ Namespace My.Resources
     '''</summary>
     Partial Friend Class ResourceStrings
 
-        Friend Shared ReadOnly Property LocalizedString59008() As String
+        Friend Shared ReadOnly Property R59008() As String
             Get
                 Return ResourceManager.GetString("R59008", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59009() As String
+        Friend Shared ReadOnly Property R59009() As String
             Get
                 Return ResourceManager.GetString("R59009", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59100() As String
+        Friend Shared ReadOnly Property R59100() As String
             Get
                 Return ResourceManager.GetString("R59100", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59101() As String
+        Friend Shared ReadOnly Property R59101() As String
             Get
                 Return ResourceManager.GetString("R59101", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59102() As String
+        Friend Shared ReadOnly Property R59102() As String
             Get
                 Return ResourceManager.GetString("R59102", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59103() As String
+        Friend Shared ReadOnly Property R59103() As String
             Get
                 Return ResourceManager.GetString("R59103", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59200() As String
+        Friend Shared ReadOnly Property R59200() As String
             Get
                 Return ResourceManager.GetString("R59200", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59201() As String
+        Friend Shared ReadOnly Property R59201() As String
             Get
                 Return ResourceManager.GetString("R59201", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59202() As String
+        Friend Shared ReadOnly Property R59202() As String
             Get
                 Return ResourceManager.GetString("R59202", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59203() As String
+        Friend Shared ReadOnly Property R59203() As String
             Get
                 Return ResourceManager.GetString("R59203", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59204() As String
+        Friend Shared ReadOnly Property R59204() As String
             Get
                 Return ResourceManager.GetString("R59204", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59205() As String
+        Friend Shared ReadOnly Property R59205() As String
             Get
                 Return ResourceManager.GetString("R59205", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59206() As String
+        Friend Shared ReadOnly Property R59206() As String
             Get
                 Return ResourceManager.GetString("R59206", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59207() As String
+        Friend Shared ReadOnly Property R59207() As String
             Get
                 Return ResourceManager.GetString("R59207", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59208() As String
+        Friend Shared ReadOnly Property R59208() As String
             Get
                 Return ResourceManager.GetString("R59208", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59209() As String
+        Friend Shared ReadOnly Property R59209() As String
             Get
                 Return ResourceManager.GetString("R59209", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59210() As String
+        Friend Shared ReadOnly Property R59210() As String
             Get
                 Return ResourceManager.GetString("R59210", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59211() As String
+        Friend Shared ReadOnly Property R59211() As String
             Get
                 Return ResourceManager.GetString("R59211", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59214() As String
+        Friend Shared ReadOnly Property R59214() As String
             Get
                 Return ResourceManager.GetString("R59214", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59215() As String
+        Friend Shared ReadOnly Property R59215() As String
             Get
                 Return ResourceManager.GetString("R59215", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59216() As String
+        Friend Shared ReadOnly Property R59216() As String
             Get
                 Return ResourceManager.GetString("R59216", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59217() As String
+        Friend Shared ReadOnly Property R59217() As String
             Get
                 Return ResourceManager.GetString("R59217", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59218() As String
+        Friend Shared ReadOnly Property R59218() As String
             Get
                 Return ResourceManager.GetString("R59218", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59219() As String
+        Friend Shared ReadOnly Property R59219() As String
             Get
                 Return ResourceManager.GetString("R59219", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59220() As String
+        Friend Shared ReadOnly Property R59220() As String
             Get
                 Return ResourceManager.GetString("R59220", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59221() As String
+        Friend Shared ReadOnly Property R59221() As String
             Get
                 Return ResourceManager.GetString("R59221", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59222() As String
+        Friend Shared ReadOnly Property R59222() As String
             Get
                 Return ResourceManager.GetString("R59222", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59223() As String
+        Friend Shared ReadOnly Property R59223() As String
             Get
                 Return ResourceManager.GetString("R59223", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59300() As String
+        Friend Shared ReadOnly Property R59300() As String
             Get
                 Return ResourceManager.GetString("R59300", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59301() As String
+        Friend Shared ReadOnly Property R59301() As String
             Get
                 Return ResourceManager.GetString("R59301", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59302() As String
+        Friend Shared ReadOnly Property R59302() As String
             Get
                 Return ResourceManager.GetString("R59302", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59303() As String
+        Friend Shared ReadOnly Property R59303() As String
             Get
                 Return ResourceManager.GetString("R59303", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59400() As String
+        Friend Shared ReadOnly Property R59400() As String
             Get
                 Return ResourceManager.GetString("R59400", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59401() As String
+        Friend Shared ReadOnly Property R59401() As String
             Get
                 Return ResourceManager.GetString("R59401", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59402() As String
+        Friend Shared ReadOnly Property R59402() As String
             Get
                 Return ResourceManager.GetString("R59402", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59403() As String
+        Friend Shared ReadOnly Property R59403() As String
             Get
                 Return ResourceManager.GetString("R59403", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59404() As String
+        Friend Shared ReadOnly Property R59404() As String
             Get
                 Return ResourceManager.GetString("R59404", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59405() As String
+        Friend Shared ReadOnly Property R59405() As String
             Get
                 Return ResourceManager.GetString("R59405", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59406() As String
+        Friend Shared ReadOnly Property R59406() As String
             Get
                 Return ResourceManager.GetString("R59406", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59407() As String
+        Friend Shared ReadOnly Property R59407() As String
             Get
                 Return ResourceManager.GetString("R59407", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59408() As String
+        Friend Shared ReadOnly Property R59408() As String
             Get
                 Return ResourceManager.GetString("R59408", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59409() As String
+        Friend Shared ReadOnly Property R59409() As String
             Get
                 Return ResourceManager.GetString("R59409", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59410() As String
+        Friend Shared ReadOnly Property R59410() As String
             Get
                 Return ResourceManager.GetString("R59410", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59411() As String
+        Friend Shared ReadOnly Property R59411() As String
             Get
                 Return ResourceManager.GetString("R59411", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59412() As String
+        Friend Shared ReadOnly Property R59412() As String
             Get
                 Return ResourceManager.GetString("R59412", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59413() As String
+        Friend Shared ReadOnly Property R59413() As String
             Get
                 Return ResourceManager.GetString("R59413", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59500() As String
+        Friend Shared ReadOnly Property R59500() As String
             Get
                 Return ResourceManager.GetString("R59500", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59501() As String
+        Friend Shared ReadOnly Property R59501() As String
             Get
                 Return ResourceManager.GetString("R59501", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59502() As String
+        Friend Shared ReadOnly Property R59502() As String
             Get
                 Return ResourceManager.GetString("R59502", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59503() As String
+        Friend Shared ReadOnly Property R59503() As String
             Get
                 Return ResourceManager.GetString("R59503", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59504() As String
+        Friend Shared ReadOnly Property R59504() As String
             Get
                 Return ResourceManager.GetString("R59504", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59505() As String
+        Friend Shared ReadOnly Property R59505() As String
             Get
                 Return ResourceManager.GetString("R59505", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59506() As String
+        Friend Shared ReadOnly Property R59506() As String
             Get
                 Return ResourceManager.GetString("R59506", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59507() As String
+        Friend Shared ReadOnly Property R59507() As String
             Get
                 Return ResourceManager.GetString("R59507", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59508() As String
+        Friend Shared ReadOnly Property R59508() As String
             Get
                 Return ResourceManager.GetString("R59508", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59509() As String
+        Friend Shared ReadOnly Property R59509() As String
             Get
                 Return ResourceManager.GetString("R59509", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59510() As String
+        Friend Shared ReadOnly Property R59510() As String
             Get
                 Return ResourceManager.GetString("R59510", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59511() As String
+        Friend Shared ReadOnly Property R59511() As String
             Get
                 Return ResourceManager.GetString("R59511", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59512() As String
+        Friend Shared ReadOnly Property R59512() As String
             Get
                 Return ResourceManager.GetString("R59512", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59513() As String
+        Friend Shared ReadOnly Property R59513() As String
             Get
                 Return ResourceManager.GetString("R59513", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59514() As String
+        Friend Shared ReadOnly Property R59514() As String
             Get
                 Return ResourceManager.GetString("R59514", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59515() As String
+        Friend Shared ReadOnly Property R59515() As String
             Get
                 Return ResourceManager.GetString("R59515", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59516() As String
+        Friend Shared ReadOnly Property R59516() As String
             Get
                 Return ResourceManager.GetString("R59516", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59517() As String
+        Friend Shared ReadOnly Property R59517() As String
             Get
                 Return ResourceManager.GetString("R59517", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59518() As String
+        Friend Shared ReadOnly Property R59518() As String
             Get
                 Return ResourceManager.GetString("R59518", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59519() As String
+        Friend Shared ReadOnly Property R59519() As String
             Get
                 Return ResourceManager.GetString("R59519", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59520() As String
+        Friend Shared ReadOnly Property R59520() As String
             Get
                 Return ResourceManager.GetString("R59520", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59521() As String
+        Friend Shared ReadOnly Property R59521() As String
             Get
                 Return ResourceManager.GetString("R59521", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59522() As String
+        Friend Shared ReadOnly Property R59522() As String
             Get
                 Return ResourceManager.GetString("R59522", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59523() As String
+        Friend Shared ReadOnly Property R59523() As String
             Get
                 Return ResourceManager.GetString("R59523", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59524() As String
+        Friend Shared ReadOnly Property R59524() As String
             Get
                 Return ResourceManager.GetString("R59524", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59525() As String
+        Friend Shared ReadOnly Property R59525() As String
             Get
                 Return ResourceManager.GetString("R59525", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59526() As String
+        Friend Shared ReadOnly Property R59526() As String
             Get
                 Return ResourceManager.GetString("R59526", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59527() As String
+        Friend Shared ReadOnly Property R59527() As String
             Get
                 Return ResourceManager.GetString("R59527", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59528() As String
+        Friend Shared ReadOnly Property R59528() As String
             Get
                 Return ResourceManager.GetString("R59528", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59529() As String
+        Friend Shared ReadOnly Property R59529() As String
             Get
                 Return ResourceManager.GetString("R59529", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59530() As String
+        Friend Shared ReadOnly Property R59530() As String
             Get
                 Return ResourceManager.GetString("R59530", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59531() As String
+        Friend Shared ReadOnly Property R59531() As String
             Get
                 Return ResourceManager.GetString("R59531", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59532() As String
+        Friend Shared ReadOnly Property R59532() As String
             Get
                 Return ResourceManager.GetString("R59532", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59701() As String
+        Friend Shared ReadOnly Property R59701() As String
             Get
                 Return ResourceManager.GetString("R59701", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59702() As String
+        Friend Shared ReadOnly Property R59702() As String
             Get
                 Return ResourceManager.GetString("R59702", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59703() As String
+        Friend Shared ReadOnly Property R59703() As String
             Get
                 Return ResourceManager.GetString("R59703", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59704() As String
+        Friend Shared ReadOnly Property R59704() As String
             Get
                 Return ResourceManager.GetString("R59704", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59705() As String
+        Friend Shared ReadOnly Property R59705() As String
             Get
                 Return ResourceManager.GetString("R59705", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59706() As String
+        Friend Shared ReadOnly Property R59706() As String
             Get
                 Return ResourceManager.GetString("R59706", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59707() As String
+        Friend Shared ReadOnly Property R59707() As String
             Get
                 Return ResourceManager.GetString("R59707", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59708() As String
+        Friend Shared ReadOnly Property R59708() As String
             Get
                 Return ResourceManager.GetString("R59708", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59709() As String
+        Friend Shared ReadOnly Property R59709() As String
             Get
                 Return ResourceManager.GetString("R59709", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59710() As String
+        Friend Shared ReadOnly Property R59710() As String
             Get
                 Return ResourceManager.GetString("R59710", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59711() As String
+        Friend Shared ReadOnly Property R59711() As String
             Get
                 Return ResourceManager.GetString("R59711", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59712() As String
+        Friend Shared ReadOnly Property R59712() As String
             Get
                 Return ResourceManager.GetString("R59712", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59713() As String
+        Friend Shared ReadOnly Property R59713() As String
             Get
                 Return ResourceManager.GetString("R59713", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59714() As String
+        Friend Shared ReadOnly Property R59714() As String
             Get
                 Return ResourceManager.GetString("R59714", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59715() As String
+        Friend Shared ReadOnly Property R59715() As String
             Get
                 Return ResourceManager.GetString("R59715", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59716() As String
+        Friend Shared ReadOnly Property R59716() As String
             Get
                 Return ResourceManager.GetString("R59716", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59717() As String
+        Friend Shared ReadOnly Property R59717() As String
             Get
                 Return ResourceManager.GetString("R59717", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59718() As String
+        Friend Shared ReadOnly Property R59718() As String
             Get
                 Return ResourceManager.GetString("R59718", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59719() As String
+        Friend Shared ReadOnly Property R59719() As String
             Get
                 Return ResourceManager.GetString("R59719", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59720() As String
+        Friend Shared ReadOnly Property R59720() As String
             Get
                 Return ResourceManager.GetString("R59720", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59721() As String
+        Friend Shared ReadOnly Property R59721() As String
             Get
                 Return ResourceManager.GetString("R59721", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59722() As String
+        Friend Shared ReadOnly Property R59722() As String
             Get
                 Return ResourceManager.GetString("R59722", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59723() As String
+        Friend Shared ReadOnly Property R59723() As String
             Get
                 Return ResourceManager.GetString("R59723", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59724() As String
+        Friend Shared ReadOnly Property R59724() As String
             Get
                 Return ResourceManager.GetString("R59724", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59725() As String
+        Friend Shared ReadOnly Property R59725() As String
             Get
                 Return ResourceManager.GetString("R59725", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59726() As String
+        Friend Shared ReadOnly Property R59726() As String
             Get
                 Return ResourceManager.GetString("R59726", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59727() As String
+        Friend Shared ReadOnly Property R59727() As String
             Get
                 Return ResourceManager.GetString("R59727", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59900() As String
+        Friend Shared ReadOnly Property R59900() As String
             Get
                 Return ResourceManager.GetString("R59900", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59901() As String
+        Friend Shared ReadOnly Property R59901() As String
             Get
                 Return ResourceManager.GetString("R59901", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59902() As String
+        Friend Shared ReadOnly Property R59902() As String
             Get
                 Return ResourceManager.GetString("R59902", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59903() As String
+        Friend Shared ReadOnly Property R59903() As String
             Get
                 Return ResourceManager.GetString("R59903", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59904() As String
+        Friend Shared ReadOnly Property R59904() As String
             Get
                 Return ResourceManager.GetString("R59904", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59905() As String
+        Friend Shared ReadOnly Property R59905() As String
             Get
                 Return ResourceManager.GetString("R59905", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString59927() As String
+        Friend Shared ReadOnly Property R59927() As String
             Get
                 Return ResourceManager.GetString("R59927", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6() As String
+        Friend Shared ReadOnly Property R6() As String
             Get
                 Return ResourceManager.GetString("R6", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60() As String
+        Friend Shared ReadOnly Property R60() As String
             Get
                 Return ResourceManager.GetString("R60", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString600() As String
+        Friend Shared ReadOnly Property R600() As String
             Get
                 Return ResourceManager.GetString("R600", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60000() As String
+        Friend Shared ReadOnly Property R60000() As String
             Get
                 Return ResourceManager.GetString("R60000", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60001() As String
+        Friend Shared ReadOnly Property R60001() As String
             Get
                 Return ResourceManager.GetString("R60001", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60002() As String
+        Friend Shared ReadOnly Property R60002() As String
             Get
                 Return ResourceManager.GetString("R60002", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60003() As String
+        Friend Shared ReadOnly Property R60003() As String
             Get
                 Return ResourceManager.GetString("R60003", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60004() As String
+        Friend Shared ReadOnly Property R60004() As String
             Get
                 Return ResourceManager.GetString("R60004", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60005() As String
+        Friend Shared ReadOnly Property R60005() As String
             Get
                 Return ResourceManager.GetString("R60005", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60006() As String
+        Friend Shared ReadOnly Property R60006() As String
             Get
                 Return ResourceManager.GetString("R60006", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60007() As String
+        Friend Shared ReadOnly Property R60007() As String
             Get
                 Return ResourceManager.GetString("R60007", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60008() As String
+        Friend Shared ReadOnly Property R60008() As String
             Get
                 Return ResourceManager.GetString("R60008", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60009() As String
+        Friend Shared ReadOnly Property R60009() As String
             Get
                 Return ResourceManager.GetString("R60009", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60010() As String
+        Friend Shared ReadOnly Property R60010() As String
             Get
                 Return ResourceManager.GetString("R60010", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60011() As String
+        Friend Shared ReadOnly Property R60011() As String
             Get
                 Return ResourceManager.GetString("R60011", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60012() As String
+        Friend Shared ReadOnly Property R60012() As String
             Get
                 Return ResourceManager.GetString("R60012", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60013() As String
+        Friend Shared ReadOnly Property R60013() As String
             Get
                 Return ResourceManager.GetString("R60013", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60014() As String
+        Friend Shared ReadOnly Property R60014() As String
             Get
                 Return ResourceManager.GetString("R60014", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60015() As String
+        Friend Shared ReadOnly Property R60015() As String
             Get
                 Return ResourceManager.GetString("R60015", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60016() As String
+        Friend Shared ReadOnly Property R60016() As String
             Get
                 Return ResourceManager.GetString("R60016", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60017() As String
+        Friend Shared ReadOnly Property R60017() As String
             Get
                 Return ResourceManager.GetString("R60017", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60018() As String
+        Friend Shared ReadOnly Property R60018() As String
             Get
                 Return ResourceManager.GetString("R60018", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60019() As String
+        Friend Shared ReadOnly Property R60019() As String
             Get
                 Return ResourceManager.GetString("R60019", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60020() As String
+        Friend Shared ReadOnly Property R60020() As String
             Get
                 Return ResourceManager.GetString("R60020", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60021() As String
+        Friend Shared ReadOnly Property R60021() As String
             Get
                 Return ResourceManager.GetString("R60021", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60022() As String
+        Friend Shared ReadOnly Property R60022() As String
             Get
                 Return ResourceManager.GetString("R60022", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60023() As String
+        Friend Shared ReadOnly Property R60023() As String
             Get
                 Return ResourceManager.GetString("R60023", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60024() As String
+        Friend Shared ReadOnly Property R60024() As String
             Get
                 Return ResourceManager.GetString("R60024", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60025() As String
+        Friend Shared ReadOnly Property R60025() As String
             Get
                 Return ResourceManager.GetString("R60025", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60026() As String
+        Friend Shared ReadOnly Property R60026() As String
             Get
                 Return ResourceManager.GetString("R60026", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60027() As String
+        Friend Shared ReadOnly Property R60027() As String
             Get
                 Return ResourceManager.GetString("R60027", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60028() As String
+        Friend Shared ReadOnly Property R60028() As String
             Get
                 Return ResourceManager.GetString("R60028", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60029() As String
+        Friend Shared ReadOnly Property R60029() As String
             Get
                 Return ResourceManager.GetString("R60029", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60030() As String
+        Friend Shared ReadOnly Property R60030() As String
             Get
                 Return ResourceManager.GetString("R60030", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60031() As String
+        Friend Shared ReadOnly Property R60031() As String
             Get
                 Return ResourceManager.GetString("R60031", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60032() As String
+        Friend Shared ReadOnly Property R60032() As String
             Get
                 Return ResourceManager.GetString("R60032", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60033() As String
+        Friend Shared ReadOnly Property R60033() As String
             Get
                 Return ResourceManager.GetString("R60033", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60034() As String
+        Friend Shared ReadOnly Property R60034() As String
             Get
                 Return ResourceManager.GetString("R60034", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60035() As String
+        Friend Shared ReadOnly Property R60035() As String
             Get
                 Return ResourceManager.GetString("R60035", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60036() As String
+        Friend Shared ReadOnly Property R60036() As String
             Get
                 Return ResourceManager.GetString("R60036", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60037() As String
+        Friend Shared ReadOnly Property R60037() As String
             Get
                 Return ResourceManager.GetString("R60037", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60038() As String
+        Friend Shared ReadOnly Property R60038() As String
             Get
                 Return ResourceManager.GetString("R60038", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60039() As String
+        Friend Shared ReadOnly Property R60039() As String
             Get
                 Return ResourceManager.GetString("R60039", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60040() As String
+        Friend Shared ReadOnly Property R60040() As String
             Get
                 Return ResourceManager.GetString("R60040", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60041() As String
+        Friend Shared ReadOnly Property R60041() As String
             Get
                 Return ResourceManager.GetString("R60041", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60042() As String
+        Friend Shared ReadOnly Property R60042() As String
             Get
                 Return ResourceManager.GetString("R60042", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60043() As String
+        Friend Shared ReadOnly Property R60043() As String
             Get
                 Return ResourceManager.GetString("R60043", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60044() As String
+        Friend Shared ReadOnly Property R60044() As String
             Get
                 Return ResourceManager.GetString("R60044", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60045() As String
+        Friend Shared ReadOnly Property R60045() As String
             Get
                 Return ResourceManager.GetString("R60045", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60046() As String
+        Friend Shared ReadOnly Property R60046() As String
             Get
                 Return ResourceManager.GetString("R60046", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60047() As String
+        Friend Shared ReadOnly Property R60047() As String
             Get
                 Return ResourceManager.GetString("R60047", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60048() As String
+        Friend Shared ReadOnly Property R60048() As String
             Get
                 Return ResourceManager.GetString("R60048", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60049() As String
+        Friend Shared ReadOnly Property R60049() As String
             Get
                 Return ResourceManager.GetString("R60049", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60050() As String
+        Friend Shared ReadOnly Property R60050() As String
             Get
                 Return ResourceManager.GetString("R60050", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60051() As String
+        Friend Shared ReadOnly Property R60051() As String
             Get
                 Return ResourceManager.GetString("R60051", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60052() As String
+        Friend Shared ReadOnly Property R60052() As String
             Get
                 Return ResourceManager.GetString("R60052", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60053() As String
+        Friend Shared ReadOnly Property R60053() As String
             Get
                 Return ResourceManager.GetString("R60053", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60054() As String
+        Friend Shared ReadOnly Property R60054() As String
             Get
                 Return ResourceManager.GetString("R60054", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60055() As String
+        Friend Shared ReadOnly Property R60055() As String
             Get
                 Return ResourceManager.GetString("R60055", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60056() As String
+        Friend Shared ReadOnly Property R60056() As String
             Get
                 Return ResourceManager.GetString("R60056", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60057() As String
+        Friend Shared ReadOnly Property R60057() As String
             Get
                 Return ResourceManager.GetString("R60057", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60058() As String
+        Friend Shared ReadOnly Property R60058() As String
             Get
                 Return ResourceManager.GetString("R60058", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60059() As String
+        Friend Shared ReadOnly Property R60059() As String
             Get
                 Return ResourceManager.GetString("R60059", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60060() As String
+        Friend Shared ReadOnly Property R60060() As String
             Get
                 Return ResourceManager.GetString("R60060", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60061() As String
+        Friend Shared ReadOnly Property R60061() As String
             Get
                 Return ResourceManager.GetString("R60061", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60062() As String
+        Friend Shared ReadOnly Property R60062() As String
             Get
                 Return ResourceManager.GetString("R60062", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60063() As String
+        Friend Shared ReadOnly Property R60063() As String
             Get
                 Return ResourceManager.GetString("R60063", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60064() As String
+        Friend Shared ReadOnly Property R60064() As String
             Get
                 Return ResourceManager.GetString("R60064", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60065() As String
+        Friend Shared ReadOnly Property R60065() As String
             Get
                 Return ResourceManager.GetString("R60065", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60066() As String
+        Friend Shared ReadOnly Property R60066() As String
             Get
                 Return ResourceManager.GetString("R60066", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60067() As String
+        Friend Shared ReadOnly Property R60067() As String
             Get
                 Return ResourceManager.GetString("R60067", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60068() As String
+        Friend Shared ReadOnly Property R60068() As String
             Get
                 Return ResourceManager.GetString("R60068", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60069() As String
+        Friend Shared ReadOnly Property R60069() As String
             Get
                 Return ResourceManager.GetString("R60069", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60072() As String
+        Friend Shared ReadOnly Property R60072() As String
             Get
                 Return ResourceManager.GetString("R60072", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60073() As String
+        Friend Shared ReadOnly Property R60073() As String
             Get
                 Return ResourceManager.GetString("R60073", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60074() As String
+        Friend Shared ReadOnly Property R60074() As String
             Get
                 Return ResourceManager.GetString("R60074", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60075() As String
+        Friend Shared ReadOnly Property R60075() As String
             Get
                 Return ResourceManager.GetString("R60075", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60076() As String
+        Friend Shared ReadOnly Property R60076() As String
             Get
                 Return ResourceManager.GetString("R60076", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60077() As String
+        Friend Shared ReadOnly Property R60077() As String
             Get
                 Return ResourceManager.GetString("R60077", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60078() As String
+        Friend Shared ReadOnly Property R60078() As String
             Get
                 Return ResourceManager.GetString("R60078", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60079() As String
+        Friend Shared ReadOnly Property R60079() As String
             Get
                 Return ResourceManager.GetString("R60079", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60080() As String
+        Friend Shared ReadOnly Property R60080() As String
             Get
                 Return ResourceManager.GetString("R60080", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60081() As String
+        Friend Shared ReadOnly Property R60081() As String
             Get
                 Return ResourceManager.GetString("R60081", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60082() As String
+        Friend Shared ReadOnly Property R60082() As String
             Get
                 Return ResourceManager.GetString("R60082", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60083() As String
+        Friend Shared ReadOnly Property R60083() As String
             Get
                 Return ResourceManager.GetString("R60083", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60084() As String
+        Friend Shared ReadOnly Property R60084() As String
             Get
                 Return ResourceManager.GetString("R60084", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60085() As String
+        Friend Shared ReadOnly Property R60085() As String
             Get
                 Return ResourceManager.GetString("R60085", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60086() As String
+        Friend Shared ReadOnly Property R60086() As String
             Get
                 Return ResourceManager.GetString("R60086", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60087() As String
+        Friend Shared ReadOnly Property R60087() As String
             Get
                 Return ResourceManager.GetString("R60087", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60088() As String
+        Friend Shared ReadOnly Property R60088() As String
             Get
                 Return ResourceManager.GetString("R60088", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60089() As String
+        Friend Shared ReadOnly Property R60089() As String
             Get
                 Return ResourceManager.GetString("R60089", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60090() As String
+        Friend Shared ReadOnly Property R60090() As String
             Get
                 Return ResourceManager.GetString("R60090", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60091() As String
+        Friend Shared ReadOnly Property R60091() As String
             Get
                 Return ResourceManager.GetString("R60091", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60092() As String
+        Friend Shared ReadOnly Property R60092() As String
             Get
                 Return ResourceManager.GetString("R60092", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60093() As String
+        Friend Shared ReadOnly Property R60093() As String
             Get
                 Return ResourceManager.GetString("R60093", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60094() As String
+        Friend Shared ReadOnly Property R60094() As String
             Get
                 Return ResourceManager.GetString("R60094", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString60095() As String
+        Friend Shared ReadOnly Property R60095() As String
             Get
                 Return ResourceManager.GetString("R60095", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString601() As String
+        Friend Shared ReadOnly Property R601() As String
             Get
                 Return ResourceManager.GetString("R601", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString602() As String
+        Friend Shared ReadOnly Property R602() As String
             Get
                 Return ResourceManager.GetString("R602", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString603() As String
+        Friend Shared ReadOnly Property R603() As String
             Get
                 Return ResourceManager.GetString("R603", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString61() As String
+        Friend Shared ReadOnly Property R61() As String
             Get
                 Return ResourceManager.GetString("R61", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString62() As String
+        Friend Shared ReadOnly Property R62() As String
             Get
                 Return ResourceManager.GetString("R62", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString63() As String
+        Friend Shared ReadOnly Property R63() As String
             Get
                 Return ResourceManager.GetString("R63", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6304() As String
+        Friend Shared ReadOnly Property R6304() As String
             Get
                 Return ResourceManager.GetString("R6304", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6305() As String
+        Friend Shared ReadOnly Property R6305() As String
             Get
                 Return ResourceManager.GetString("R6305", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6306() As String
+        Friend Shared ReadOnly Property R6306() As String
             Get
                 Return ResourceManager.GetString("R6306", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6307() As String
+        Friend Shared ReadOnly Property R6307() As String
             Get
                 Return ResourceManager.GetString("R6307", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6308() As String
+        Friend Shared ReadOnly Property R6308() As String
             Get
                 Return ResourceManager.GetString("R6308", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6309() As String
+        Friend Shared ReadOnly Property R6309() As String
             Get
                 Return ResourceManager.GetString("R6309", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString64() As String
+        Friend Shared ReadOnly Property R64() As String
             Get
                 Return ResourceManager.GetString("R64", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString65() As String
+        Friend Shared ReadOnly Property R65() As String
             Get
                 Return ResourceManager.GetString("R65", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString66() As String
+        Friend Shared ReadOnly Property R66() As String
             Get
                 Return ResourceManager.GetString("R66", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString661() As String
+        Friend Shared ReadOnly Property R661() As String
             Get
                 Return ResourceManager.GetString("R661", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString664() As String
+        Friend Shared ReadOnly Property R664() As String
             Get
                 Return ResourceManager.GetString("R664", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString665() As String
+        Friend Shared ReadOnly Property R665() As String
             Get
                 Return ResourceManager.GetString("R665", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString666() As String
+        Friend Shared ReadOnly Property R666() As String
             Get
                 Return ResourceManager.GetString("R666", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString667() As String
+        Friend Shared ReadOnly Property R667() As String
             Get
                 Return ResourceManager.GetString("R667", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString668() As String
+        Friend Shared ReadOnly Property R668() As String
             Get
                 Return ResourceManager.GetString("R668", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString669() As String
+        Friend Shared ReadOnly Property R669() As String
             Get
                 Return ResourceManager.GetString("R669", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString67() As String
+        Friend Shared ReadOnly Property R67() As String
             Get
                 Return ResourceManager.GetString("R67", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString670() As String
+        Friend Shared ReadOnly Property R670() As String
             Get
                 Return ResourceManager.GetString("R670", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6701() As String
+        Friend Shared ReadOnly Property R6701() As String
             Get
                 Return ResourceManager.GetString("R6701", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6702() As String
+        Friend Shared ReadOnly Property R6702() As String
             Get
                 Return ResourceManager.GetString("R6702", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6703() As String
+        Friend Shared ReadOnly Property R6703() As String
             Get
                 Return ResourceManager.GetString("R6703", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6704() As String
+        Friend Shared ReadOnly Property R6704() As String
             Get
                 Return ResourceManager.GetString("R6704", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6705() As String
+        Friend Shared ReadOnly Property R6705() As String
             Get
                 Return ResourceManager.GetString("R6705", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6706() As String
+        Friend Shared ReadOnly Property R6706() As String
             Get
                 Return ResourceManager.GetString("R6706", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6707() As String
+        Friend Shared ReadOnly Property R6707() As String
             Get
                 Return ResourceManager.GetString("R6707", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6708() As String
+        Friend Shared ReadOnly Property R6708() As String
             Get
                 Return ResourceManager.GetString("R6708", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6709() As String
+        Friend Shared ReadOnly Property R6709() As String
             Get
                 Return ResourceManager.GetString("R6709", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString671() As String
+        Friend Shared ReadOnly Property R671() As String
             Get
                 Return ResourceManager.GetString("R671", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6710() As String
+        Friend Shared ReadOnly Property R6710() As String
             Get
                 Return ResourceManager.GetString("R6710", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6711() As String
+        Friend Shared ReadOnly Property R6711() As String
             Get
                 Return ResourceManager.GetString("R6711", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6712() As String
+        Friend Shared ReadOnly Property R6712() As String
             Get
                 Return ResourceManager.GetString("R6712", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6713() As String
+        Friend Shared ReadOnly Property R6713() As String
             Get
                 Return ResourceManager.GetString("R6713", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6714() As String
+        Friend Shared ReadOnly Property R6714() As String
             Get
                 Return ResourceManager.GetString("R6714", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6715() As String
+        Friend Shared ReadOnly Property R6715() As String
             Get
                 Return ResourceManager.GetString("R6715", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6716() As String
+        Friend Shared ReadOnly Property R6716() As String
             Get
                 Return ResourceManager.GetString("R6716", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString6717() As String
+        Friend Shared ReadOnly Property R6717() As String
             Get
                 Return ResourceManager.GetString("R6717", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString672() As String
+        Friend Shared ReadOnly Property R672() As String
             Get
                 Return ResourceManager.GetString("R672", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString673() As String
+        Friend Shared ReadOnly Property R673() As String
             Get
                 Return ResourceManager.GetString("R673", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString674() As String
+        Friend Shared ReadOnly Property R674() As String
             Get
                 Return ResourceManager.GetString("R674", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString675() As String
+        Friend Shared ReadOnly Property R675() As String
             Get
                 Return ResourceManager.GetString("R675", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString676() As String
+        Friend Shared ReadOnly Property R676() As String
             Get
                 Return ResourceManager.GetString("R676", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString677() As String
+        Friend Shared ReadOnly Property R677() As String
             Get
                 Return ResourceManager.GetString("R677", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString678() As String
+        Friend Shared ReadOnly Property R678() As String
             Get
                 Return ResourceManager.GetString("R678", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString679() As String
+        Friend Shared ReadOnly Property R679() As String
             Get
                 Return ResourceManager.GetString("R679", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString68() As String
+        Friend Shared ReadOnly Property R68() As String
             Get
                 Return ResourceManager.GetString("R68", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString680() As String
+        Friend Shared ReadOnly Property R680() As String
             Get
                 Return ResourceManager.GetString("R680", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString681() As String
+        Friend Shared ReadOnly Property R681() As String
             Get
                 Return ResourceManager.GetString("R681", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString682() As String
+        Friend Shared ReadOnly Property R682() As String
             Get
                 Return ResourceManager.GetString("R682", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString683() As String
+        Friend Shared ReadOnly Property R683() As String
             Get
                 Return ResourceManager.GetString("R683", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString684() As String
+        Friend Shared ReadOnly Property R684() As String
             Get
                 Return ResourceManager.GetString("R684", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString685() As String
+        Friend Shared ReadOnly Property R685() As String
             Get
                 Return ResourceManager.GetString("R685", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString686() As String
+        Friend Shared ReadOnly Property R686() As String
             Get
                 Return ResourceManager.GetString("R686", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString687() As String
+        Friend Shared ReadOnly Property R687() As String
             Get
                 Return ResourceManager.GetString("R687", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString688() As String
+        Friend Shared ReadOnly Property R688() As String
             Get
                 Return ResourceManager.GetString("R688", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString689() As String
+        Friend Shared ReadOnly Property R689() As String
             Get
                 Return ResourceManager.GetString("R689", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString69() As String
+        Friend Shared ReadOnly Property R69() As String
             Get
                 Return ResourceManager.GetString("R69", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString690() As String
+        Friend Shared ReadOnly Property R690() As String
             Get
                 Return ResourceManager.GetString("R690", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString691() As String
+        Friend Shared ReadOnly Property R691() As String
             Get
                 Return ResourceManager.GetString("R691", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString692() As String
+        Friend Shared ReadOnly Property R692() As String
             Get
                 Return ResourceManager.GetString("R692", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString693() As String
+        Friend Shared ReadOnly Property R693() As String
             Get
                 Return ResourceManager.GetString("R693", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString694() As String
+        Friend Shared ReadOnly Property R694() As String
             Get
                 Return ResourceManager.GetString("R694", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString695() As String
+        Friend Shared ReadOnly Property R695() As String
             Get
                 Return ResourceManager.GetString("R695", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString696() As String
+        Friend Shared ReadOnly Property R696() As String
             Get
                 Return ResourceManager.GetString("R696", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString697() As String
+        Friend Shared ReadOnly Property R697() As String
             Get
                 Return ResourceManager.GetString("R697", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString7() As String
+        Friend Shared ReadOnly Property R7() As String
             Get
                 Return ResourceManager.GetString("R7", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString70() As String
+        Friend Shared ReadOnly Property R70() As String
             Get
                 Return ResourceManager.GetString("R70", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString71() As String
+        Friend Shared ReadOnly Property R71() As String
             Get
                 Return ResourceManager.GetString("R71", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString711() As String
+        Friend Shared ReadOnly Property R711() As String
             Get
                 Return ResourceManager.GetString("R711", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString712() As String
+        Friend Shared ReadOnly Property R712() As String
             Get
                 Return ResourceManager.GetString("R712", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString713() As String
+        Friend Shared ReadOnly Property R713() As String
             Get
                 Return ResourceManager.GetString("R713", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString72() As String
+        Friend Shared ReadOnly Property R72() As String
             Get
                 Return ResourceManager.GetString("R72", resourceCulture)
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LocalizedString73() As String
+        Friend Shared ReadOnly Property R73() As String
             Get
                 Return ResourceManager.GetString("R73", resourceCulture)
             End Get
