@@ -50,10 +50,10 @@ Module ModPubFunc
     Public Function F_NumToDate(ByVal x As Object, Optional ByVal fmt As Integer = 0, Optional ByVal timeFmt As CESEnum_TimeFmt = CESEnum_TimeFmt.DateOrTime) As String
         Dim dt As Date
         Dim strD As String
-        Dim MSecond As Integer
-        Dim MSeconds As Integer
-        Dim MSecondss As Integer
-        Dim MSecondsss As Integer
+        Dim msPerSecond As Integer
+        Dim msPerMinute As Integer
+        Dim msPerHour As Integer
+        Dim msPerDay As Integer
         Dim strT As String
 
         If IsNumeric(x) = False Then
@@ -66,16 +66,16 @@ Module ModPubFunc
             Exit Function
         End If
 
-        Dim mp4l As Integer
-        Dim mp4m As Integer
-        Dim mp4s As Integer
+        Dim tH As Integer
+        Dim tM As Integer
+        Dim tS As Integer
         Dim timepart As Double
         Dim datepart As Double
 
-        MSecond = 1000
-        MSeconds = 60 * MSecond
-        MSecondss = 60 * MSeconds
-        MSecondsss = 24 * MSecondss
+        msPerSecond = 1000
+        msPerMinute = 60 * msPerSecond
+        msPerHour = 60 * msPerMinute
+        msPerDay = 24 * msPerHour
 
         datepart = Int(x)
         timepart = CDbl(x) - datepart
@@ -102,19 +102,19 @@ Module ModPubFunc
 
         ' The fraction is rounded to whole milliseconds before splitting, so 0.75 gives 64,800,000
         ' ms, which is 18 hours.
-        mp4l = Math.Round(timepart * MSecondsss) \ MSecondss
-        mp4m = Math.Round(timepart * MSecondsss - mp4l * MSecondss) _
-                  \ MSeconds
-        mp4s = Math.Round(timepart * MSecondsss - mp4l * MSecondss - mp4m * MSeconds) \ MSecond
+        tH = Math.Round(timepart * msPerDay) \ msPerHour
+        tM = Math.Round(timepart * msPerDay - tH * msPerHour) _
+                  \ msPerMinute
+        tS = Math.Round(timepart * msPerDay - tH * msPerHour - tM * msPerMinute) \ msPerSecond
 
         ' Rounding a fraction just below 1 can produce 24 hours. That case is carried into the
         ' next day as 0 hours.
-        If mp4l = 24 Then
-            mp4l = 0
+        If tH = 24 Then
+            tH = 0
             strD = Format(CDate(strD).AddDays(1), "yyyy-MM-dd")
         End If
 
-        strT = mp4l & ":" & mp4m & ":" & mp4s
+        strT = tH & ":" & tM & ":" & tS
 
         If timeFmt = CESEnum_TimeFmt.PureDate Then
             strT = "0:0:0"
@@ -167,17 +167,17 @@ Module ModPubFunc
     ''' Returns 0 when s is not a date. Example: "1900-03-01 12:00:00" gives 61.5.
     ''' </summary>
     Function F_DateToNum(ByVal s As String) As Double
-        Dim MSecond As Integer
-        Dim MSeconds As Integer
-        Dim MSecondss As Integer
-        Dim MSecondsss As Integer
+        Dim msPerSecond As Integer
+        Dim msPerMinute As Integer
+        Dim msPerHour As Integer
+        Dim msPerDay As Integer
         Dim dDate As Date
         Dim intD As Double
         Dim floatT As Double
-        MSecond = 1000
-        MSeconds = 60 * MSecond
-        MSecondss = 60 * MSeconds
-        MSecondsss = 24 * MSecondss
+        msPerSecond = 1000
+        msPerMinute = 60 * msPerSecond
+        msPerHour = 60 * msPerMinute
+        msPerDay = 24 * msPerHour
 
         If MyIsDate(s) = False Then '检查是否为日期类型数据
             Exit Function
@@ -198,7 +198,7 @@ Module ModPubFunc
         tM = Minute(dDate)
         tS = Second(dDate)
         '保证在Excel中按时间单元格设置为HH:MM:SS后，在单元格上看到的时间值和.vb里的时间是一致的
-        floatT = CDbl(Format((CLng(tH * MSecondss + tM * MSeconds + tS * MSecond) / MSecondsss), "0.0000000000"))
+        floatT = CDbl(Format((CLng(tH * msPerHour + tM * msPerMinute + tS * msPerSecond) / msPerDay), "0.0000000000"))
         '确定Excel中在找到的时间值在单元格上的显示结果和VB里的时间是一致的
         F_DateToNum = intD + floatT
     End Function
