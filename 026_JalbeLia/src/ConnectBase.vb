@@ -437,20 +437,20 @@ Friend Class ConnectBase
     Friend Function outerLogin(ByRef esclient11OperatorObj As Object) As Boolean
         ' InitParams is read late-bound from the client object, so the object must expose that
         ' member at run time.
-        Dim __para As String = CStr(esclient11OperatorObj.InitParams)
+        Dim paramsJson As String = CStr(esclient11OperatorObj.InitParams)
         Dim Param As InitParams = New InitParams
         ' Each field is read in its own pass with a one-property template. A key missing from the
         ' JSON keeps the template value: xlformat 1, xlhost 0, useDpi False, fDpi 1.0. These
         ' values, not the InitParams field defaults, are what reach Init.
-        Param.conn = JsonConvert.DeserializeAnonymousType(__para, New With {.conn = New CESTypeConnState}).conn
-        Param.appPath = JsonConvert.DeserializeAnonymousType(__para, New With {.appPath = ""}).appPath
-        Param.cmdxml = JsonConvert.DeserializeAnonymousType(__para, New With {.cmdxml = ""}).cmdxml
-        Param.scax = JsonConvert.DeserializeAnonymousType(__para, New With {.scax = ""}).scax
-        Param.xlformat = JsonConvert.DeserializeAnonymousType(__para, New With {.xlformat = 1}).xlformat
-        Param.xlhost = JsonConvert.DeserializeAnonymousType(__para, New With {.xlhost = 0}).xlhost
+        Param.conn = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.conn = New CESTypeConnState}).conn
+        Param.appPath = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.appPath = ""}).appPath
+        Param.cmdxml = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.cmdxml = ""}).cmdxml
+        Param.scax = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.scax = ""}).scax
+        Param.xlformat = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.xlformat = 1}).xlformat
+        Param.xlhost = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.xlhost = 0}).xlhost
         ' The JSON keys are "useDpi" and "fDpi", not the ES2011 names of the fields they fill.
-        Param.ES2011useDpi = JsonConvert.DeserializeAnonymousType(__para, New With {.useDpi = False}).useDpi
-        Param.ES2011fDpi = CSng(JsonConvert.DeserializeAnonymousType(__para, New With {.fDpi = 1.0}).fDpi)
+        Param.ES2011useDpi = JsonConvert.DeserializeAnonymousType(paramsJson, New With {.useDpi = False}).useDpi
+        Param.ES2011fDpi = CSng(JsonConvert.DeserializeAnonymousType(paramsJson, New With {.fDpi = 1.0}).fDpi)
         g_newConnState = Param.conn
         g_oXlMain = New ESXlMain(esclient11OperatorObj)
         m_oOperator.Host = esclient11OperatorObj
