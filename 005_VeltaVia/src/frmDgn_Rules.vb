@@ -990,7 +990,7 @@ ErrHandler:
       If tv.CurrentNode Is Nothing Then
          sFlag = ""
       Else
-         sFlag = CStr(Mid(tv.CurrentNode.Name, 2))
+         sFlag = Mid(tv.CurrentNode.Name, 2)
       End If
       FillGrid(sFlag)
       CheckCanOrder()

@@ -333,7 +333,7 @@ L0:
 						If grdDepend.Checked(i) Then
 							The_Count = The_Count + 1
 							If The_Count = 1 Then AddImportResult(ResourceControl.LoadResString(33508))
-							AddImportResult(ResourceControl.LoadResString(33509) & CStr(The_Count) & ResourceControl.LoadResString(33510) & CStr(oTmpNode.GetAttribute("name")))
+							AddImportResult(ResourceControl.LoadResString(33509) & CStr(The_Count) & ResourceControl.LoadResString(33510) & oTmpNode.GetAttribute("name"))
 							
 							oTmpNode1 = oTmpNode.SelectSingleNode("TmpProp")
 							' The number in grid column 1, which the user may have edited,
