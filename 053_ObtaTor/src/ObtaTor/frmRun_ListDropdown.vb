@@ -703,16 +703,15 @@ L1:
 
     End Sub
 
-    Private Sub grd_KeyUp(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles grd.KeyDown
+    Private Sub grd_ModifierKeyDown(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles grd.KeyDown
 
         isShiftDown = e.KeyCode = Keys.ShiftKey
-        ' Despite its name, this runs on KeyDown. Any key other than Shift or Ctrl clears both
-        ' flags.
+        ' Any key other than Shift or Ctrl clears both flags.
         isCtrlDown = e.KeyCode = Keys.ControlKey
 
     End Sub
 
-    Private Sub grd_KeyUpF(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles grd.KeyUp
+    Private Sub grd_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles grd.KeyUp
         isShiftDown = False
         isCtrlDown = False
     End Sub
@@ -724,15 +723,12 @@ L1:
         GetCurrSelectRecords()
     End Sub
 
-    Private Sub grd_CellMouseUp(sender As Object, e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grd.CellMouseDown
+    Private Sub grd_CellMouseDown(sender As Object, e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grd.CellMouseDown
         ' A header press stores -1, which the mouse-up handler rejects.
         mMouseDownRow = e.RowIndex
     End Sub
 
-    ''' <summary>
-    ''' This runs on form Resize, not on text change.
-    ''' </summary>
-    Private Sub txtFilter_TextChanged(sender As System.Object, e As System.EventArgs) Handles MyBase.Resize
+    Private Sub frmRun_ListDropdown_Resize(sender As System.Object, e As System.EventArgs) Handles MyBase.Resize
         Me.txtFilter.Refresh()
     End Sub
 
@@ -757,7 +753,7 @@ L1:
         End If
     End Sub
 
-    Private Sub grd_CellMouseUp0(sender As Object, e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grd.CellMouseUp
+    Private Sub grd_CellMouseUp(sender As Object, e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grd.CellMouseUp
         If Me.mMultiSelect = False Then Exit Sub
 
         If mMouseDownRow < 0 Then Exit Sub
@@ -859,7 +855,7 @@ L1:
     ''' <param name="e"></param>
     ''' <remarks></remarks>
 #Region "按模糊查询的规则，根据用户在textbox中的输入，来过滤grd"
-    Private Sub txtFilter_TextChanged1(sender As System.Object, e As System.EventArgs) Handles txtFilter.TextChanged
+    Private Sub txtFilter_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtFilter.TextChanged
         ' Single quotes are doubled for the filter string literal, and LIKE wildcard characters
         ' are wrapped in brackets.
         Dim v As String = Me.txtFilter.Text.Replace("'", "''").Replace("[", "[[]").Replace("]", "[]]").Replace("*", "[*]").Replace("%", "[%]")
