@@ -193,7 +193,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
 
     End Sub
 
-    Private Sub tv_AfterSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles tv_Source.NodeMouseDoubleClick
+    Private Sub tv_Source_NodeMouseDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles tv_Source.NodeMouseDoubleClick
         If tv_Source.CurrentNode Is Nothing Then Exit Sub
 
         ' Nodes whose text is wrapped in square brackets cannot be picked.

@@ -334,7 +334,7 @@ ErrHandler:
     ''' <summary>
     ''' The combo box serves only as a colour swatch. Its BackColor is the value that gets saved.
     ''' </summary>
-    Private Sub cboTxtColor_ClickChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboTxtColor.Click
+    Private Sub cboTxtColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboTxtColor.Click
         With Me.cdgColor
             If .ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 Me.cboTxtColor.BackColor = .Color
@@ -343,7 +343,7 @@ ErrHandler:
         Me.lblTxtColor.Focus()
     End Sub
 
-    Private Sub cboBgColor_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboBgColor.Click
+    Private Sub cboBgColor_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboBgColor.Click
         With Me.cdgColor
             If .ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 Me.cboBgColor.BackColor = .Color

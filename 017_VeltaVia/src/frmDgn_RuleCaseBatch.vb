@@ -50,7 +50,7 @@ Public Class frmDgn_RuleCaseBatch
         End If
 
         ' Applies the initial _optOp_3 state to the dependent hide and menu boxes.
-        Me._optOp_3_Click(Nothing, Nothing)
+        Me._optOp_3_CheckedChanged(Nothing, Nothing)
         ' OK stays disabled until at least one setting group is ticked.
         btnOk.Enabled = False
     End Sub
@@ -58,7 +58,7 @@ Public Class frmDgn_RuleCaseBatch
     ''' <summary>
     ''' The hide and menu options apply only to _optOp_3, so they are cleared when it is unticked.
     ''' </summary>
-    Private Sub _optOp_3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _optOp_3.CheckedChanged
+    Private Sub _optOp_3_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _optOp_3.CheckedChanged
         Me.chkAppHide.Enabled = _optOp_3.Checked
         Me.chkAppMenu.Enabled = _optOp_3.Checked
         If Not _optOp_3.Checked Then

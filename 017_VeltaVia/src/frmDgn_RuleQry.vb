@@ -511,7 +511,7 @@ EventErr:
         cboInterval.Enabled = _chkop_8.Checked
     End Sub
 
-    Private Sub CboDBType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CboOptimizedManualSelection.SelectedIndexChanged
+    Private Sub CboOptimizedManualSelection_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CboOptimizedManualSelection.SelectedIndexChanged
         ' Only manual selection 1 lets the user pick between the two radios.
         optOptimized.Enabled = CboOptimizedManualSelection.ItemData = 1
         optNormal.Enabled = CboOptimizedManualSelection.ItemData = 1

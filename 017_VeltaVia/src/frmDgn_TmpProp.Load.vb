@@ -534,7 +534,7 @@ Partial Public Class frmDgn_TmpProp
 
 #End Region
 
-    Private Sub chkWord_CheckedChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkExcel.CheckedChanged
+    Private Sub chkExcel_CheckedChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkExcel.CheckedChanged
         ' This handler is attached to chkExcel. Unchecking it warns if PDF is also off, but the
         ' box is not checked again.
         If chkExcel.Checked = False Then CheckFileType()

@@ -225,7 +225,7 @@ Partial Public Class frmDgn_TmpProp
         Me.txtFormat.Enabled = Not Me.rboDefault.Checked
     End Sub
 
-    Private Sub Rbn_Customer_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles rboCustomer.CheckedChanged
+    Private Sub rboCustomer_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles rboCustomer.CheckedChanged
         Me.txtFormat.Enabled = Me.rboCustomer.Checked
     End Sub
 

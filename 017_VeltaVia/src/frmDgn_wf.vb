@@ -215,7 +215,7 @@ errHand:
         Resume exitProc
     End Sub
 
-    Private Sub PicGraphic_enentMouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picGraphic.EventMouseUp
+    Private Sub picGraphic_EventMouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picGraphic.EventMouseUp
         '判断释放时候是有鼠标 在一个结束任务(结束事件)上按住的，那么就改变其ToTaskName。
         If m_sCurrentL <> "" Then
             ' After a drag, the current route is re-registered using the names of the tasks behind

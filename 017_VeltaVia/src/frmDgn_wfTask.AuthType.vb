@@ -55,7 +55,7 @@ Partial Friend Class frmDgn_wfTask
         Call ChangeScopeEnabled()
     End Sub
 
-    Private Sub _cboDlUnit_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _cboDlUnit_1.SelectedIndexChanged
+    Private Sub _cboDlUnit_1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _cboDlUnit_1.SelectedIndexChanged
         Dim idx As Integer
         Dim cboIdx As Integer
 

@@ -464,7 +464,7 @@ H:
     ''' <summary>
     ''' Clears chkAll so it does not show the state applied to the previous table or column.
     ''' </summary>
-    Private Sub cboTab_SelectedIndexChanged1(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboTab.SelectedIndexChanged
+    Private Sub cboTab_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboTab.SelectedIndexChanged
         chkAll.Checked = 0
     End Sub
 

@@ -253,7 +253,7 @@ Public Class frmDm_RelationDoc
 
     End Sub
 
-    Private Sub btnDeleteRela_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDelRela.Click
+    Private Sub btnDelRela_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDelRela.Click
         DelRelation()
     End Sub
 

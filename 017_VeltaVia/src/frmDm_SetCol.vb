@@ -108,7 +108,7 @@ Partial Public Class frmDm_SetCol
         If grdTb.RowCount > 0 Then SetUpDownEnabled()
     End Sub
 
-    Private Sub frmDm_SelectColumn_Close(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.FormClosing
+    Private Sub frmDm_SetCol_FormClosing(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.FormClosing
         ' This runs on both OK and Cancel, since it handles FormClosing.
         SettingXmlHelper.SaveFormSettingsXml(Me, "", 0)
     End Sub

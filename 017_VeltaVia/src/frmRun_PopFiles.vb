@@ -252,7 +252,7 @@ Public Class frmRun_PopFiles
     ''' <summary>
     ''' Bound to CellValueChanged, so ticking a row refreshes the button states.
     ''' </summary>
-    Private Sub grd_CellClick(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grd.CellValueChanged
+    Private Sub grd_CellValueChanged(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grd.CellValueChanged
         BtnStatus()
     End Sub
 

@@ -96,7 +96,7 @@ Partial Friend Class frmRun_PopList
         End If
     End Sub
 
-    Private Sub grd_ColumnDividerWidthChanged(ByVal columnIndex As Integer, ByVal Name As String, ByVal headerText As String, ByVal width As Integer) Handles grd.ColumnWidthChanged
+    Private Sub grd_ColumnWidthChanged(ByVal columnIndex As Integer, ByVal Name As String, ByVal headerText As String, ByVal width As Integer) Handles grd.ColumnWidthChanged
         '保存列宽信息
         For i As Integer = 0 To m_oList.CountListFld - 1
             ' The column is matched to its list field by Name; a column with no matching FldName

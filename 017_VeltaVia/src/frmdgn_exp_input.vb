@@ -53,7 +53,7 @@ Public Class frmDgn_Exp_Input
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub CancelButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CnlButton.Click
+    Private Sub CnlButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CnlButton.Click
         Me.DialogResult = Windows.Forms.DialogResult.Cancel
         Me.Close()
     End Sub

@@ -187,7 +187,7 @@ Public Class frmAdm_CaseFldCellFormat
                 ' Clicking "none" removes all borders. During Load the style is only recorded, so
                 ' that the loaded borders survive.
                 If mInit = False Then
-                    btnBorderNone_Click(Nothing, Nothing)
+                    BorderNoneButton_Click(Nothing, Nothing)
                     Exit Sub
                 Else
                     mLineStyle = BorderLineStyle.xlLineStyleNone
@@ -222,7 +222,7 @@ Public Class frmAdm_CaseFldCellFormat
 
     End Sub
 
-    Private Sub cboBorderColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BorderColorComboBox.Click
+    Private Sub BorderColorComboBox_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BorderColorComboBox.Click
         Dim cdl As New ColorDialog
         With cdl
             If .ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -301,7 +301,7 @@ Public Class frmAdm_CaseFldCellFormat
     ''' <summary>
     ''' Drops the whole borders element. The next style or color choice recreates all four sides.
     ''' </summary>
-    Private Sub btnBorderNone_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BorderNoneButton.Click
+    Private Sub BorderNoneButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BorderNoneButton.Click
         BorderTopButton.BackColor = Color.Transparent
         BorderRightButton.BackColor = Color.Transparent
         BorderBottomButton.BackColor = Color.Transparent
@@ -322,7 +322,7 @@ Public Class frmAdm_CaseFldCellFormat
     ''' The fill is written whether or not a color was picked, so cancelling the picker still
     ''' records the swatch's current color.
     ''' </summary>
-    Private Sub btnBackgroundColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BackgroundColorComboBox.Click
+    Private Sub BackgroundColorComboBox_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BackgroundColorComboBox.Click
         Dim cdl As New ColorDialog
 
         With cdl
@@ -355,7 +355,7 @@ Public Class frmAdm_CaseFldCellFormat
     ''' <summary>
     ''' Does nothing when no fill was saved for this target. Clearing resets the swatch to white.
     ''' </summary>
-    Private Sub btnBackgroundColorClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ClearBackgroundColorButton.Click
+    Private Sub ClearBackgroundColorButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ClearBackgroundColorButton.Click
         If xmlElCellStyles Is Nothing Then
             Exit Sub
         End If
@@ -476,7 +476,7 @@ Public Class frmAdm_CaseFldCellFormat
     ''' are appended in Top, Right, Bottom, Left order, so Top becomes the first border and supplies
     ''' the style when the XML is loaded again.
     ''' </summary>
-    Private Sub btnBorderOuter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BorderOuterButton.Click
+    Private Sub BorderOuterButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BorderOuterButton.Click
         BorderTopButton.BackColor = Color.DarkGray
         BorderRightButton.BackColor = Color.DarkGray
         BorderBottomButton.BackColor = Color.DarkGray
@@ -532,7 +532,7 @@ Public Class frmAdm_CaseFldCellFormat
     ''' because Load's default style selection creates it. The result includes the cellstyle
     ''' elements of other targets that came in.
     ''' </summary>
-    Private Sub btnOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OkButton.Click
+    Private Sub OkButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OkButton.Click
         If xmlElBorders IsNot Nothing AndAlso xmlElBorders.ChildNodes.Count = 0 Then
             xmlElCellStyle.RemoveChild(xmlElBorders)
         End If
@@ -542,7 +542,7 @@ Public Class frmAdm_CaseFldCellFormat
 
     End Sub
 
-    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelButton.Click
+    Private Sub CancelButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelButton.Click
 
         Me.Close()
 
@@ -587,7 +587,7 @@ Public Class frmAdm_CaseFldCellFormat
 
     End Sub
 
-    Private Sub cboTxtColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FontColorComboBox.Click
+    Private Sub FontColorComboBox_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FontColorComboBox.Click
         Dim cdl As New ColorDialog
 
         With cdl

@@ -28,7 +28,7 @@ Public Class frmDgn_SelectViewFld
         fields = Me.resultFlds
         Return Me.DialogResult
     End Function
-    Private Sub OnLoad(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+    Private Sub frmDgn_SelectViewFld_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Try
             SettingXmlHelper.LoadFormSettingsXml(Me, "", 0)
             loadTv()
@@ -98,13 +98,13 @@ Public Class frmDgn_SelectViewFld
         Grid.AddCol("Exp", 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Normal, Ocx11.MyGrid.CESEnum_GridColDataType.TVarChar, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal, False, 0)
         SearchBox.Grid = Grid
     End Sub
-    Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CancelButton.Click
+    Private Sub CancelButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CancelButton.Click
         ' Closing a modal dialog without a result makes ShowAndReturn return Cancel with an empty
         ' list.
         Me.Close()
     End Sub
 
-    Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles OkButton.Click
+    Private Sub OkButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles OkButton.Click
         Dim ret As String = ""
         resultFlds = ""
         Dim isvar As Boolean = False, varIndex As Integer = 0
@@ -154,7 +154,7 @@ Public Class frmDgn_SelectViewFld
             ' table, because table nodes are named by index.
             visible = If(tblName = "t0" OrElse Grid.Text(i, ViewItemKind.Table) = tblAlias, True, False)
             Grid.Rows(i).Visible = visible
-            ' Ticks on rows hidden by the filter are kept, and btnOK_Click still returns those
+            ' Ticks on rows hidden by the filter are kept, and OkButton_Click still returns those
             ' rows.
             Grid.Rows(i).ReadOnly = Not visible
         Next
