@@ -40,7 +40,7 @@ Partial Module modGetWebContent
         Else
             ' Pattern -4142 leaves ss empty, so no fill is written. Any pattern other than 1
             ' appends "[patternColour:pattern]" after the fill colour.
-            If Not CInt(c.Interior.Pattern) = -4142 Then
+            If Not CInt(c.Interior.Pattern) = Microsoft.Office.Interop.Excel.XlPattern.xlPatternNone Then
                 ss = getHTMLColor(CInt(c.Interior.Color))
                 cellBgColor = CInt(c.Interior.Color)
                 If Not CInt(c.Interior.Pattern) = 1 Then
@@ -90,7 +90,7 @@ Partial Module modGetWebContent
             ' ColorIndex, and if that is DBNull too, the fill is cleared.
             If useBy = 1 Then
                 If Not IsDBNull(fmtCondition.Interior.Pattern) Then
-                    If CInt(fmtCondition.Interior.Pattern) = -4142 Then
+                    If CInt(fmtCondition.Interior.Pattern) = Microsoft.Office.Interop.Excel.XlPattern.xlPatternNone Then
                         ss = ""
                     Else
                         ss = getHTMLColor(CInt(fmtCondition.Interior.Color))
@@ -319,7 +319,7 @@ L1:
                 End If
             End If
             If Not IsDBNull(oFmtFont.Underline) Then
-                If CInt(oFmtFont.Underline) <> -4142 Then
+                If CInt(oFmtFont.Underline) <> Microsoft.Office.Interop.Excel.Constants.xlNone Then
                     fontstyle = fontstyle & " underline"
                 End If
             End If
@@ -398,7 +398,7 @@ L0:
                 ' Each edge of the conditional format overrides the cell edge only when its line
                 ' style is set and is not -4142.
                 If Not IsDBNull(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlTop).LineStyle) Then
-                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlTop).LineStyle) = -4142 Then
+                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlTop).LineStyle) = Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderTop = oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlTop)
                     End If
                 End If
@@ -407,7 +407,7 @@ L0:
             oBorderBottom = oBorders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom)
             If useBy = 1 Then
                 If Not IsDBNull(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlBottom).LineStyle) Then
-                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlBottom).LineStyle) = -4142 Then
+                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlBottom).LineStyle) = Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderBottom = oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlBottom)
                     End If
                 End If
@@ -416,7 +416,7 @@ L0:
             oBorderLeft = oBorders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft)
             If useBy = 1 Then
                 If Not IsDBNull(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlLeft).LineStyle) Then
-                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlLeft).LineStyle) = -4142 Then
+                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlLeft).LineStyle) = Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderLeft = oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlLeft)
                     End If
                 End If
@@ -426,7 +426,7 @@ L0:
             oBorderRight = oBorders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight)
             If useBy = 1 Then
                 If Not IsDBNull(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlRight).LineStyle) Then
-                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlRight).LineStyle) = -4142 Then
+                    If Not CInt(oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlRight).LineStyle) = Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderRight = oFmtBorders(Microsoft.Office.Interop.Excel.Constants.xlRight)
                     End If
                 End If
@@ -441,32 +441,32 @@ L0:
             If useBy = 0 AndAlso oBorders.Parent.MergeCells AndAlso g_bIsWps = False Then
                 Dim oFirstCell As Microsoft.Office.Interop.Excel.Range = oBorders.Parent.Parent.Cells(oBorders.Parent.Row, oBorders.Parent.Column)
                 If Not IsDBNull(oBorderTop.LineStyle) Then
-                    If CInt(oBorderTop.LineStyle) <> -4142 Then
+                    If CInt(oBorderTop.LineStyle) <> Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderTop = f_checkBorderMerge(oFirstCell, oBorderTop, CESBordersIndex.CESEdgeTop)
                     End If
                 End If
                 If Not IsDBNull(oBorderBottom.LineStyle) Then
-                    If CInt(oBorderBottom.LineStyle) <> -4142 Then
+                    If CInt(oBorderBottom.LineStyle) <> Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderBottom = f_checkBorderMerge(oFirstCell, oBorderBottom, CESBordersIndex.CESEdgeBottom)
                     End If
                 End If
                 If Not IsDBNull(oBorderLeft.LineStyle) Then
-                    If CInt(oBorderLeft.LineStyle) <> -4142 Then
+                    If CInt(oBorderLeft.LineStyle) <> Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderLeft = f_checkBorderMerge(oFirstCell, oBorderLeft, CESBordersIndex.CESEdgeLeft)
                     End If
                 End If
                 If Not IsDBNull(oBorderRight.LineStyle) Then
-                    If CInt(oBorderRight.LineStyle) <> -4142 Then
+                    If CInt(oBorderRight.LineStyle) <> Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderRight = f_checkBorderMerge(oFirstCell, oBorderRight, CESBordersIndex.CESEdgeRight)
                     End If
                 End If
                 If Not IsDBNull(oBorderDiagonalDown.LineStyle) Then
-                    If CInt(oBorderDiagonalDown.LineStyle) <> -4142 Then
+                    If CInt(oBorderDiagonalDown.LineStyle) <> Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderDiagonalDown = f_checkBorderMerge(oFirstCell, oBorderDiagonalDown, CESBordersIndex.CESDiagonalDown)
                     End If
                 End If
                 If Not IsDBNull(oBorderDiagonalUp.LineStyle) Then
-                    If CInt(oBorderDiagonalUp.LineStyle) <> -4142 Then
+                    If CInt(oBorderDiagonalUp.LineStyle) <> Microsoft.Office.Interop.Excel.XlLineStyle.xlLineStyleNone Then
                         oBorderDiagonalUp = f_checkBorderMerge(oFirstCell, oBorderDiagonalUp, CESBordersIndex.CESDiagonalUp)
                     End If
                 End If

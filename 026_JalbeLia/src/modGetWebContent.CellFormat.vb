@@ -34,7 +34,7 @@ Partial Module modGetWebContent
                 ' -4142 is Excel's constant for no line. The first cell on this edge of the merge
                 ' area without a line wins, so one bare cell along the edge is enough to drop the
                 ' border.
-                If CInt(currLine.LineStyle) = -4142 Then
+                If CInt(currLine.LineStyle) = Excel.XlLineStyle.xlLineStyleNone Then
                     Return currLine
                 End If
             Next
@@ -44,7 +44,7 @@ Partial Module modGetWebContent
             '下边界
             For colIdx = 1 To colMax
                 currLine = rng.Cells(rowMax, colIdx).Borders(pos)
-                If CInt(currLine.LineStyle) = -4142 Then
+                If CInt(currLine.LineStyle) = Excel.XlLineStyle.xlLineStyleNone Then
                     Return currLine
                 End If
             Next
@@ -54,7 +54,7 @@ Partial Module modGetWebContent
             '左边界
             For rowIdx = 1 To rowMax
                 currLine = rng.Cells(rowIdx, 1).Borders(pos)
-                If CInt(currLine.LineStyle) = -4142 Then
+                If CInt(currLine.LineStyle) = Excel.XlLineStyle.xlLineStyleNone Then
                     Return currLine
                 End If
             Next
@@ -64,7 +64,7 @@ Partial Module modGetWebContent
             '右边界
             For rowIdx = 1 To rowMax
                 currLine = rng.Cells(rowIdx, colMax).Borders(pos)
-                If CInt(currLine.LineStyle) = -4142 Then
+                If CInt(currLine.LineStyle) = Excel.XlLineStyle.xlLineStyleNone Then
                     Return currLine
                 End If
             Next
@@ -107,7 +107,7 @@ Partial Module modGetWebContent
         borderId = "0"
 
         '不一样的格式或无边线时不画线
-        If Not IsDBNull(line.LineStyle) AndAlso CInt(line.LineStyle) <> -4142 Then
+        If Not IsDBNull(line.LineStyle) AndAlso CInt(line.LineStyle) <> Excel.XlLineStyle.xlLineStyleNone Then
 
             With line
                 lineStyle = .LineStyle

@@ -54,7 +54,7 @@ Partial Module modGetWebContent
         Dim sfillcolor As String
         With thisInterior
             ' A pattern of -4142 means no fill, so nothing is written.
-            If CInt(.Pattern) = -4142 Then Exit Sub   'no filling
+            If CInt(.Pattern) = XlPattern.xlPatternNone Then Exit Sub   'no filling
             sfillcolor = getHTMLColor(CInt(.Color))
             ' White is treated as the default background and is not written.
             If sfillcolor <> "#FFFFFF" Then

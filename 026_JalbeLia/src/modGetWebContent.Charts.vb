@@ -527,7 +527,7 @@ L2:
     Private Sub f_GetChart_Border2Xml(ByVal thisBorder As Excel.Border, ByVal ParentNode As System.Xml.XmlElement)
         If thisBorder Is Nothing Then Exit Sub
         ' No Border node is written for these styles, so the viewer's default applies.
-        If CInt(thisBorder.LineStyle) = -4142 OrElse CInt(thisBorder.LineStyle) = -4105 Then
+        If CInt(thisBorder.LineStyle) = XlLineStyle.xlLineStyleNone OrElse CInt(thisBorder.LineStyle) = Constants.xlAutomatic Then
             '-4142 xlLineStyleNone | -4105    xlAutomatic
             Exit Sub
         End If
