@@ -325,7 +325,7 @@ Partial Public Class CveltaVia
             If m_oActBook Is Nothing Then
                 Exit Sub
             End If
-            Dim oBook As XlCaseBook = CType(CType(m_oActBook, XlCaseBook), XlCaseBook)
+            Dim oBook As XlCaseBook = CType(m_oActBook, XlCaseBook)
             oBook.PastePicFromClipboard()
         Catch ex As Exception
             EchoError(ex)
