@@ -691,7 +691,7 @@ ErrHandle:
 		Call InitCboOpenType()
 		' A field with no link type starts as a column link; otherwise InitGrd restores the saved
 		' links.
-		If m_oRf.LinkType = 0 Then
+		If m_oRf.LinkType = Enum_LinkType.NoLink Then
 			cboLinkType.ItemData = Enum_LinkType.eEdCel_ToTmp_Column
 		Else
 			Call InitGrd()

@@ -62,7 +62,7 @@ Partial Public Class CveltaVia
                     ShowPic()
                 End If
 
-                If oFld.LinkType <> 0 Then
+                If oFld.LinkType <> Enum_LinkType.NoLink Then
                     Dim oLink As ESRtFldLink
                     Dim ss As String()
                     Dim aLinks() As String

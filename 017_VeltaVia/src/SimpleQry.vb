@@ -426,7 +426,7 @@ Module SimpleQry
 
     End Function
 
-    Function GetFillStds(Optional stdType As CESEnum_StdType = 0, Optional exlcudeThisType As Boolean = False, Optional designerId As Integer = 0, Optional stdTypes As String = "", Optional stdName As String = "") As ESFillStds
+    Function GetFillStds(Optional stdType As CESEnum_StdType = CESEnum_StdType.unknown, Optional exlcudeThisType As Boolean = False, Optional designerId As Integer = 0, Optional stdTypes As String = "", Optional stdName As String = "") As ESFillStds
         '填充部门的StdSrcId
         Dim oFillStdRepo As New ESFillStdRepo
         oFillStdRepo.Connect(g_newConnState, "", "")

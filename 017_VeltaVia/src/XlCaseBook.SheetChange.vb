@@ -36,7 +36,7 @@ Partial Friend Class XlCaseBook
         Dim barcodeTabs As String = ""
         '非只读字段 || 是只读字段但关联非触发新记录 || 有自动化ID-->执行触发器
         '隐藏字段不执行（包括关联隐藏字段）
-        If (([of].StdType = 4 OrElse [of].StdType = 5 OrElse [of].StdType = 9) AndAlso [of].StdMia = False) _
+        If (([of].StdType = CESEnum_StdType.stdTree OrElse [of].StdType = CESEnum_StdType.stdList OrElse [of].StdType = CESEnum_StdType.stdInfoCollection) AndAlso [of].StdMia = False) _
             OrElse ([of].LinkType <> Enum_LinkType.NoLink AndAlso [of].CtlType = CESxlEnum_ctlType.eXlReadOnly) _
             OrElse [of].CtlType = CESxlEnum_ctlType.eXlHidden _
             OrElse [of].triggerAutoId <> "" _
@@ -49,7 +49,7 @@ Partial Friend Class XlCaseBook
             ' An edit is undone only when the new text differs from the value saved at the last
             ' change. For StdType 4, 5 and 9 it is undone only when the new text is non-empty.
             ' Linked read-only, hidden, fingerprint and barcode cells are always undone.
-            If StrComp(sActV, CStr(m_oActV), CompareMethod.Binary) <> 0 AndAlso ((Len(sActV) > 0 AndAlso (([of].StdType = 4 OrElse [of].StdType = 5 OrElse [of].StdType = 9) AndAlso [of].StdMia = False)) _
+            If StrComp(sActV, CStr(m_oActV), CompareMethod.Binary) <> 0 AndAlso ((Len(sActV) > 0 AndAlso (([of].StdType = CESEnum_StdType.stdTree OrElse [of].StdType = CESEnum_StdType.stdList OrElse [of].StdType = CESEnum_StdType.stdInfoCollection) AndAlso [of].StdMia = False)) _
                 OrElse ([of].LinkType <> Enum_LinkType.NoLink AndAlso [of].CtlType = CESxlEnum_ctlType.eXlReadOnly) _
                 OrElse [of].CtlType = CESxlEnum_ctlType.eXlHidden _
                 OrElse (g_oHome.UseFingerPrint AndAlso ([of].InputFingerPrint OrElse [of].BaseType = CESEnum_BaseType.FingerPrint)) _
@@ -86,7 +86,7 @@ Partial Friend Class XlCaseBook
         Dim sFldStdAcs As String = ""
         Dim sFldCustom As String = ""
         '条码类型的处理
-        If [of].StdType = 8 AndAlso [of].m_oFldStdList.Count > 0 AndAlso [of].m_oFldStdList.Item(0).BarcodeMia Then
+        If [of].StdType = CESEnum_StdType.std2dBarcode AndAlso [of].m_oFldStdList.Count > 0 AndAlso [of].m_oFldStdList.Item(0).BarcodeMia Then
             '设置了不允许修改
             Dim sBarcode As String = m_oOperator.ActV(sheetId, r1, c1)
             If Len(sBarcode) > 0 Then

@@ -203,7 +203,7 @@ Partial Friend Class XlCaseBook
                 sheetId = oxlTab.SheetId
                 oXlFld = oxlTab(iCol)
                 With oXlFld
-                    If .LinkType <> 0 Then
+                    If .LinkType <> Enum_LinkType.NoLink Then
                         ' A read-only book unprotects each sheet once before any link is added.
                         ' The dictionary stops a second unprotect of the same sheet.
                         If m_bReadOnly AndAlso Not alreadySheetIds.ContainsKey(sheetId) Then
