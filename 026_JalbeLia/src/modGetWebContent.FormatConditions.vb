@@ -80,7 +80,7 @@ Partial Module modGetWebContent
             oFctNode.SetAttribute("i", j)
             oFctNode.SetAttribute("type", fc.Type)
             ' An operator exists only for cell-value conditions.
-            If fc.Type = 1 Then
+            If fc.Type = CESFormatConditionType.CESCellValue Then
                 oFctNode.SetAttribute("op", fc.Operator)
             End If
 
@@ -99,7 +99,7 @@ Partial Module modGetWebContent
                 f_getFormula_fmt(c, oFm1Node, fc.Formula1, sheetId, r1, c1, displaceR, displaceC, errMsg)
             End If
             ' Only between and not-between use a second formula.
-            If fc.Type = 1 Then
+            If fc.Type = CESFormatConditionType.CESCellValue Then
                 If fc.Operator = 1 Or fc.Operator = 2 Then '  ESCellValueNotBetween = 2, ESCellValueBetween = 1
                     If fc.Formula2 <> "" Then
                         oFm2Node = moXML.CreateElement("fm")
