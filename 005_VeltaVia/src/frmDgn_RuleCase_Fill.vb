@@ -160,25 +160,25 @@ ErrProc:
 		iRow = oGrid.CurrentRowIndex
 		
 		
-		If iRow < 0 Or oGrid.Text(iRow, 1) = "" Then Exit Sub
+		If iRow < 0 Or oGrid.Text(iRow, CESEnum_GH.Exp) = "" Then Exit Sub
 		
 		' Under Option Compare Text this match ignores case. A cell showing the 14006 resource
 		' text opens the editor with an empty expression.
-		If oGrid.Text(iRow, 1) = ResourceControl.LoadResString("14006", "") Then
+		If oGrid.Text(iRow, CESEnum_GH.Exp) = ResourceControl.LoadResString("14006", "") Then
 			expStr = ""
 		Else
-			expStr = oGrid.Text(iRow, 1)
+			expStr = oGrid.Text(iRow, CESEnum_GH.Exp)
 		End If
 		
-		Select Case frm.ShowAndReturn(expStr, False, eA_Default, Enum_esExpUseFor.esExpUseTeRuleOfRtFillNewTabVal, oGrid.Text(iRow, 5), "", m_oRule.RtId, "", False, 0, "", "", "", "")
+		Select Case frm.ShowAndReturn(expStr, False, eA_Default, Enum_esExpUseFor.esExpUseTeRuleOfRtFillNewTabVal, oGrid.Text(iRow, CESEnum_GH.BaseType), "", m_oRule.RtId, "", False, 0, "", "", "", "")
 			Case System.Windows.Forms.DialogResult.OK
 				' A blank result is shown as the 9086 resource text, which MakeFillManner later
 				' skips.
 				If Trim(expStr) = "" Then
-					oGrid.Text(iRow, 1) = ResourceControl.LoadResString("9086", "")
+					oGrid.Text(iRow, CESEnum_GH.Exp) = ResourceControl.LoadResString("9086", "")
 					oGrid.SetRowColor(iRow)
 				Else
-					oGrid.Text(iRow, 1) = expStr
+					oGrid.Text(iRow, CESEnum_GH.Exp) = expStr
 					oGrid.SetRowColor(iRow)
 				End If
 		End Select

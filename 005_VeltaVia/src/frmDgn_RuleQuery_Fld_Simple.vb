@@ -74,9 +74,9 @@ Public Class frmDgn_RuleQuery_Fld_Simple
 
                 For i As Integer = 0 To m_oFillSet.Count - 1
                     grdDest.RowCount += 1
-                    grdDest.Text(i, 1) = m_oFillSet.Item(i).FldName
-                    grdDest.Text(i, 2) = m_oFillSet.Item(i).Expr
-                    grdDest.Text(i, 3) = m_oFillSet.Item(i).RtfIdDest
+                    grdDest.Text(i, CESEnum_GH.eFldname) = m_oFillSet.Item(i).FldName
+                    grdDest.Text(i, CESEnum_GH.eExp) = m_oFillSet.Item(i).Expr
+                    grdDest.Text(i, CESEnum_GH.eFldId) = m_oFillSet.Item(i).RtfIdDest
 
                     ' A duplicate FldName in the saved set makes Add throw, which ends the load in
                     ' the Catch below.
@@ -202,7 +202,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
         End If
         Dim type1 As Integer
         Dim Dst As Boolean
-        Dim fldId As Integer = CType(grdDest.Text(grdDest.CurrentRowIndex, 3), System.Int32)
+        Dim fldId As Integer = CType(grdDest.Text(grdDest.CurrentRowIndex, CESEnum_GH.eFldId), System.Int32)
         type1 = m_oESTab.Fields.ItemById(fldId).BaseType
         Dim baseTyperef As String = ""
         Dim TypeC As Integer = 0
@@ -213,7 +213,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
             Exit Sub
         End If
 
-        grdDest.Text(grdDest.CurrentRowIndex, 2) = tv_Source.CurrentNode.Text
+        grdDest.Text(grdDest.CurrentRowIndex, CESEnum_GH.eExp) = tv_Source.CurrentNode.Text
 
         ' Moving to the next row lets repeated double-clicks fill successive fields.
         If grdDest.CurrentRowIndex = grdDest.RowCount - 1 Then
@@ -237,12 +237,12 @@ Public Class frmDgn_RuleQuery_Fld_Simple
             ' Rows still holding the placeholder string are dropped. Every other value, including
             ' an empty one, is returned. The comparison ignores case because of Option Compare
             ' Text.
-            If grdDest.Text(i, 2) <> ResourceControl.LoadResString(gCore_PubResID + 250) Then
+            If grdDest.Text(i, CESEnum_GH.eExp) <> ResourceControl.LoadResString(gCore_PubResID + 250) Then
                 fillitem = New ESRuleQry_FillItem
 
-                fillitem.FldName = grdDest.Text(i, 1)
-                fillitem.Expr = grdDest.Text(i, 2)
-                fillitem.RtfIdDest = grdDest.Text(i, 3)
+                fillitem.FldName = grdDest.Text(i, CESEnum_GH.eFldname)
+                fillitem.Expr = grdDest.Text(i, CESEnum_GH.eExp)
+                fillitem.RtfIdDest = grdDest.Text(i, CESEnum_GH.eFldId)
 
                 m_oOutFillSet.Add(fillitem)
             End If
@@ -274,7 +274,7 @@ Public Class frmDgn_RuleQuery_Fld_Simple
         Dim dataRng As String
         Dim dataType As String
 
-        Dim FldId As Integer = CType(grdDest.Text(grdDest.CurrentRowIndex, 3), System.Int32)
+        Dim FldId As Integer = CType(grdDest.Text(grdDest.CurrentRowIndex, CESEnum_GH.eFldId), System.Int32)
         baseType = m_oESTab.Fields.ItemById(FldId).BaseType
         Dim RttId As String = m_oESTab.RtId
         Dim FieldName As String = m_oESTab.Fields.ItemById(FldId).Name

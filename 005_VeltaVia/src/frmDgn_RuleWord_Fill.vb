@@ -210,27 +210,27 @@ Label5:
         If xlCtl.RowCount = 0 Then GoTo Label2
         n = xlCtl.CurrentRowIndex
         ' A negative index means no current row; an empty source cell has nothing to edit.
-        If n < 0 OrElse xlCtl.Text(n, 1) = "" Then GoTo Label2
+        If n < 0 OrElse xlCtl.Text(n, CESEnum_GH.Exp) = "" Then GoTo Label2
 
 
         ' The placeholder marks an unmapped field; the editor gets an empty string instead. Option
         ' Compare Text makes this match case-insensitive.
-        If xlCtl.Text(n, 1) = ResourceControl.LoadResString(1041, "动态状态栏用(禁止编辑)") Then
+        If xlCtl.Text(n, CESEnum_GH.Exp) = ResourceControl.LoadResString(1041, "动态状态栏用(禁止编辑)") Then
             value = ""
         Else
-            value = xlCtl.Text(n, 1)
+            value = xlCtl.Text(n, CESEnum_GH.Exp)
         End If
 
         Select Case fExp2.ShowAndReturn(value, False, Enum_ExpDataType.None, Enum_esExpUseFor.RuleWordFill, _
-                                        CInt(xlCtl.Text(n, 5)), "", m_oRule.RtId, "", False, 0, "", "", "", "")
+                                        CInt(xlCtl.Text(n, CESEnum_GH.BaseType)), "", m_oRule.RtId, "", False, 0, "", "", "", "")
             Case System.Windows.Forms.DialogResult.OK
                 ' A blank result puts the placeholder back so the row reads as unmapped again.
                 If Trim(value) = "" Then
-                    xlCtl.Text(n, 1) = ResourceControl.LoadResString(1041, "动态状态栏用(禁止编辑)")
+                    xlCtl.Text(n, CESEnum_GH.Exp) = ResourceControl.LoadResString(1041, "动态状态栏用(禁止编辑)")
                     xlCtl.SetRowColor(n)
 
                 Else
-                    xlCtl.Text(n, 1) = value
+                    xlCtl.Text(n, CESEnum_GH.Exp) = value
                     xlCtl.SetRowColor(n)
 
                 End If
