@@ -69,7 +69,7 @@ Partial Friend Class frmDgn_Tables
             .Columns(LoadResString("Sequence")).Frozen = True
             ' Link-server tables get a plain data type column, so only local tables get the domain
             ' drop-down.
-            If Not t.InLinkServer Then Call grdFld.SetDropDown(4, m_arrFldType)
+            If Not t.InLinkServer Then Call grdFld.SetDropDown(CESEnum_Fld.DataType, m_arrFldType)
         End With
 
 
@@ -117,7 +117,7 @@ Partial Friend Class frmDgn_Tables
             For i = 0 To grdFld.RowCount - 1
                 ' Column 17 holds the field Id, so the row is found even if the dialog renamed the
                 ' field.
-                If grdFld.Text(i, 17) = fld.Id Then
+                If grdFld.Text(i, CESEnum_Fld.FldId) = fld.Id Then
                     SetForm_TabFld1Row(i, fld)
                     Exit For
                 End If
@@ -308,9 +308,9 @@ errH:
         If t = CESEnum_tvType.Flds Then
             If Not m_oTab.InLinkServer Then
                 For i = 0 To grdFld.RowCount - 1
-                    dd = m_oDDs.Item(grdFld.Text(i, 4))
+                    dd = m_oDDs.Item(grdFld.Text(i, CESEnum_Fld.DataType))
                     If dd Is Nothing Then
-                        AppItemToList(grdFld.Text(i, 2), sInValidDDs, Lan.Lookup("and"), False)
+                        AppItemToList(grdFld.Text(i, CESEnum_Fld.FldName), sInValidDDs, Lan.Lookup("and"), False)
                     End If
                 Next
                 dd = Nothing

@@ -111,20 +111,20 @@ Partial Friend Class frmDgn_Tables
 
     Private Sub grdFld_CellContentClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdFld.CellContentClick
         If grdFld.RowCount = 0 Then Exit Sub
-        If e.ColumnIndex = grdFld.ColumnIndex(1) Then
+        If e.ColumnIndex = grdFld.ColumnIndex(CESEnum_Fld.Pk) Then
             ' EditedFormattedValue is read because the clicked checkbox value is not committed
             ' yet. When column 1 is checked, column 6 is forced on and locked. Unchecking unlocks
             ' it but keeps its value.
-            If DirectCast(grdFld.EditedFormattedValue(e.RowIndex, 1), Boolean) Then
-                grdFld.Text(e.RowIndex, 6) = True
+            If DirectCast(grdFld.EditedFormattedValue(e.RowIndex, CESEnum_Fld.Pk), Boolean) Then
+                grdFld.Text(e.RowIndex, CESEnum_Fld.NotNull) = True
             End If
-            grdFld.CellReadonly(e.RowIndex, 6) = (DirectCast(grdFld.EditedFormattedValue(e.RowIndex, 1), Boolean))
+            grdFld.CellReadonly(e.RowIndex, CESEnum_Fld.NotNull) = (DirectCast(grdFld.EditedFormattedValue(e.RowIndex, CESEnum_Fld.Pk), Boolean))
         End If
         'If Not multiselect,CellValue changed fires the next code,so pls try to avoid double action
-        If e.ColumnIndex = grdFld.ColumnIndex(12) Then
+        If e.ColumnIndex = grdFld.ColumnIndex(CESEnum_Fld.IsMerge) Then
             ' Unchecking column 12 clears the merge dependency in column 13 and locks it.
-            If Not DirectCast(grdFld.EditedFormattedValue(e.RowIndex, 12), Boolean) Then grdFld.Text(e.RowIndex, 13) = ""
-            grdFld.CellReadonly(e.RowIndex, 13) = (Not DirectCast(grdFld.EditedFormattedValue(e.RowIndex, 12), Boolean))
+            If Not DirectCast(grdFld.EditedFormattedValue(e.RowIndex, CESEnum_Fld.IsMerge), Boolean) Then grdFld.Text(e.RowIndex, CESEnum_Fld.MergeDependFld) = ""
+            grdFld.CellReadonly(e.RowIndex, CESEnum_Fld.MergeDependFld) = (Not DirectCast(grdFld.EditedFormattedValue(e.RowIndex, CESEnum_Fld.IsMerge), Boolean))
         End If
         With DirectCast(grdFld, DataGridView)
             If (Not grdFld.CellReadonly(e.RowIndex, grdFld.RealColumnIndex(e.ColumnIndex))) Then
@@ -217,7 +217,7 @@ errHand:
         ' not count as user edits. The error handler turns it back on.
         m_bMonitorChange = False
         Dim f As ESRtField
-        Dim key As String = grdFld.Text(rowIndex, 19)
+        Dim key As String = grdFld.Text(rowIndex, CESEnum_Fld.OldName)
         f = m_oTab.Fields.Item(key)
         If columnIndex = COL_INDEX_PopClearType_Std Then
             'to be consist with runform,also clear the linkfld
@@ -273,24 +273,24 @@ errHand:
             SetFldDataFormat()
         Else
             ' Column 23 set to True forbids standard codes for this field.
-            If CBool(grdFld.Text(e.RowIndex, 23)) Then
+            If CBool(grdFld.Text(e.RowIndex, CESEnum_Fld.InputFinger)) Then
                 ErrorControl.EchoMsg(ResourceControl.LoadResString(STR_ForbitSetFldStds))
                 Exit Sub
             End If
             ' Column 18 holds the base type, either numeric or text. Standard codes are allowed
             ' for a non-2D, non-signature barcode, a picture, or a domain with unspecific location
             ' type. Every other case is rejected.
-            If IsNumeric(grdFld.Text(e.RowIndex, 18)) Then
-                If CLng(grdFld.Text(e.RowIndex, 18)) = CESEnum_BaseType.cCEBarCode AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, 4)).Is2dBarcode AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, 4)).IsSignature Then
-                ElseIf CLng(grdFld.Text(e.RowIndex, 18)) = CESEnum_BaseType.cCEPIC Then
-                ElseIf m_oDDs.Item(grdFld.Text(e.RowIndex, 4)).LocType = CESEnum_LocType.cCEunspecific Then
+            If IsNumeric(grdFld.Text(e.RowIndex, CESEnum_Fld.BaseType)) Then
+                If CLng(grdFld.Text(e.RowIndex, CESEnum_Fld.BaseType)) = CESEnum_BaseType.cCEBarCode AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)).Is2dBarcode AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)).IsSignature Then
+                ElseIf CLng(grdFld.Text(e.RowIndex, CESEnum_Fld.BaseType)) = CESEnum_BaseType.cCEPIC Then
+                ElseIf m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)).LocType = CESEnum_LocType.cCEunspecific Then
                 Else
                     ErrorControl.EchoMsg(ResourceControl.LoadResString(STR_BaseTypeWithoutStdCode, STR_BaseTypeFileForStdCode))
                     Exit Sub
                 End If
-            ElseIf (grdFld.Text(e.RowIndex, 18) = STR_BaseTypeFileForStdCode) AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, 4)).Is2dBarcode AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, 4)).IsSignature Then
-            ElseIf grdFld.Text(e.RowIndex, 18) = STR_BaseTypeUIOrFile Then
-            ElseIf m_oDDs.Item(grdFld.Text(e.RowIndex, 4)) Is Nothing OrElse m_oDDs.Item(grdFld.Text(e.RowIndex, 4)).LocType = CESEnum_LocType.cCEunspecific Then
+            ElseIf (grdFld.Text(e.RowIndex, CESEnum_Fld.BaseType) = STR_BaseTypeFileForStdCode) AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)).Is2dBarcode AndAlso Not m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)).IsSignature Then
+            ElseIf grdFld.Text(e.RowIndex, CESEnum_Fld.BaseType) = STR_BaseTypeUIOrFile Then
+            ElseIf m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)) Is Nothing OrElse m_oDDs.Item(grdFld.Text(e.RowIndex, CESEnum_Fld.DataType)).LocType = CESEnum_LocType.cCEunspecific Then
             Else
                 ErrorControl.EchoMsg(ResourceControl.LoadResString(STR_BaseTypeUserInput, STR_BaseTypeWithoutStdCode))
                 Exit Sub
@@ -311,31 +311,31 @@ errHand:
         di = m_oDDs.Item(key)
         ' An unknown domain shows the unknown type and an empty inner type.
         If di Is Nothing Then
-            grdFld.Text(r, 18) = cCEunknowType
-            grdFld.Text(r, 5) = ""
+            grdFld.Text(r, CESEnum_Fld.BaseType) = cCEunknowType
+            grdFld.Text(r, CESEnum_Fld.InnerType) = ""
         Else
-            grdFld.Text(r, 18) = di.BaseType
-            grdFld.Text(r, 5) = di.InnerType
+            grdFld.Text(r, CESEnum_Fld.BaseType) = di.BaseType
+            grdFld.Text(r, CESEnum_Fld.InnerType) = di.InnerType
         End If
         ' File base types force column 8 on and lock columns 7, 8, 11 and 14 with 7, 11 and 14
         ' off. Other types unlock them and clear only column 8.
         If di IsNot Nothing AndAlso di.BaseType = cCEFile Then
-            grdFld.Value(r, 8) = True
-            grdFld.CellReadonly(r, 8) = True
-            grdFld.Value(r, 7) = False
-            grdFld.CellReadonly(r, 7) = True
-            grdFld.Value(r, 11) = False
-            grdFld.CellReadonly(r, 11) = True
-            grdFld.Value(r, 14) = False
-            grdFld.CellReadonly(r, 14) = True
-            grdFld.Value(r, 23) = False
+            grdFld.Value(r, CESEnum_Fld.Hidden) = True
+            grdFld.CellReadonly(r, CESEnum_Fld.Hidden) = True
+            grdFld.Value(r, CESEnum_Fld.NoEdit) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.NoEdit) = True
+            grdFld.Value(r, CESEnum_Fld.NoClear) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.NoClear) = True
+            grdFld.Value(r, CESEnum_Fld.Special) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.Special) = True
+            grdFld.Value(r, CESEnum_Fld.InputFinger) = False
         Else
-            grdFld.Value(r, 8) = False
-            grdFld.CellReadonly(r, 8) = False
-            grdFld.CellReadonly(r, 7) = False
-            grdFld.CellReadonly(r, 11) = False
-            grdFld.CellReadonly(r, 14) = False
-            grdFld.Value(r, 23) = False
+            grdFld.Value(r, CESEnum_Fld.Hidden) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.Hidden) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.NoEdit) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.NoClear) = False
+            grdFld.CellReadonly(r, CESEnum_Fld.Special) = False
+            grdFld.Value(r, CESEnum_Fld.InputFinger) = False
         End If
     End Sub
     Private Sub grdTable_CellContentClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdTable.CellContentClick

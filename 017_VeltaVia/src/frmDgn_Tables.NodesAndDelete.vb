@@ -314,8 +314,8 @@ Partial Friend Class frmDgn_Tables
                         If grdFld.Checked(i) Then
                             ' Column 17 holds the field id and column 19 its name; the names are
                             ' joined with commas for one shared confirmation prompt.
-                            fldIds.Add(CInt(grdFld.Text(i, 17)))
-                            fldNames.Add(grdFld.Text(i, 19))
+                            fldIds.Add(CInt(grdFld.Text(i, CESEnum_Fld.FldId)))
+                            fldNames.Add(grdFld.Text(i, CESEnum_Fld.OldName))
                         End If
                     Next
 
@@ -328,7 +328,7 @@ Partial Friend Class frmDgn_Tables
                         i = 0
                     End If
 
-                    Call Me.DeleteFlds(grdFld.Text(i, 19), CInt(grdFld.Text(i, 17)))
+                    Call Me.DeleteFlds(grdFld.Text(i, CESEnum_Fld.OldName), CInt(grdFld.Text(i, CESEnum_Fld.FldId)))
                 End If
             Else
                 oTab = GetNowTab()
@@ -445,7 +445,7 @@ ErrHand:
                     For i = 0 To grdFld.RowCount - 1
                         ' sFldId is the Integer id converted to text and compared with grid column
                         ' 17; only the first match is removed.
-                        If grdFld.Text(i, 17) = sFldId Then
+                        If grdFld.Text(i, CESEnum_Fld.FldId) = sFldId Then
                             grdFld.Rows.RemoveAt(i)
                             Exit For
                         End If
@@ -597,17 +597,17 @@ ErrHand:
             ' domains allow editing columns 12 and 14; any other type locks both and resets them
             ' to False.
             If m_oDDs.Item(text).BaseType = CESEnum_BaseType.dtInteger OrElse m_oDDs.Item(text).BaseType = CESEnum_BaseType.dtDecimal OrElse m_oDDs.Item(text).BaseType = CESEnum_BaseType.dtMoney OrElse m_oDDs.Item(text).BaseType = CESEnum_BaseType.dtDate OrElse m_oDDs.Item(text).BaseType = CESEnum_BaseType.dtString Then
-                grdFld.CellReadonly(rowIndex, 12) = False
-                grdFld.CellReadonly(rowIndex, 14) = False
+                grdFld.CellReadonly(rowIndex, CESEnum_Fld.IsMerge) = False
+                grdFld.CellReadonly(rowIndex, CESEnum_Fld.Special) = False
             Else
-                grdFld.CellReadonly(rowIndex, 12) = True
-                grdFld.Text(rowIndex, 12) = False
-                grdFld.CellReadonly(rowIndex, 14) = True
-                grdFld.Text(rowIndex, 14) = False
+                grdFld.CellReadonly(rowIndex, CESEnum_Fld.IsMerge) = True
+                grdFld.Text(rowIndex, CESEnum_Fld.IsMerge) = False
+                grdFld.CellReadonly(rowIndex, CESEnum_Fld.Special) = True
+                grdFld.Text(rowIndex, CESEnum_Fld.Special) = False
             End If
         End If
         If columnIndex = 13 Then
-            grdFld.Text(rowIndex, 13) = text
+            grdFld.Text(rowIndex, CESEnum_Fld.MergeDependFld) = text
         End If
     End Sub
 

@@ -59,28 +59,28 @@ Partial Friend Class frmDgn_Tables
 			' For Ocx, picture, sound, video and formatted-text fields, column 12 is still locked
 			' when the table is a form tab with no head. All other base types always lock it.
 			If Not v Then v = m_oTab.Style = CESEnum_TabStyle.FrmTab AndAlso .HeadMark = ESEnum_HeadMark.NoHead
-			grdFld.CellReadonly(r, 12) = v
+			grdFld.CellReadonly(r, CESEnum_Fld.IsMerge) = v
 			' Reads the value SetRow just wrote, so it must stay after SetRow. Column 13 is
 			' editable only while column 12 is checked.
-			grdFld.CellReadonly(r, 13) = Not CBool(grdFld.EditedFormattedValue(r, 12))      '±£Ö¤ ÒþÌå ºÍ ±£Ö¤·Ç¿Õ µÄ»¥³â
+			grdFld.CellReadonly(r, CESEnum_Fld.MergeDependFld) = Not CBool(grdFld.EditedFormattedValue(r, CESEnum_Fld.IsMerge))      '±£Ö¤ ÒþÌå ºÍ ±£Ö¤·Ç¿Õ µÄ»¥³â
 			If rf.IsIdentity Then
 				'×Ô¶¯Ôö³¤ÊôÐÔ²»ÒªÓÃ»§±à¼­
-				grdFld.CellReadonly(r, 4) = True
+				grdFld.CellReadonly(r, CESEnum_Fld.DataType) = True
 			End If
 			'£¸£´ ½¨Òé±äÎªÖ»¶Á
 			If .BaseType = CESEnum_BaseType.Ocx Or .InputFingerPrint = True Then
-				grdFld.CellReadonly(r, 7) = True
-				grdFld.CellReadonly(r, 11) = True
+				grdFld.CellReadonly(r, CESEnum_Fld.NoEdit) = True
+				grdFld.CellReadonly(r, CESEnum_Fld.NoClear) = True
 				'Í¼Æ¬ÓÐÒ»¸ö ±£Ö¤ÔÚÎÄ¼þÏµÍ³ÖÐÓÐÒ»¸ö¹Ì¶¨µÄ¸ñÊ½£¬ ËùÒÔ¿Õ¼ä·ÖÅä ²»ÄÜ¸ÄÒ²²»ÄÜÓÃ»§À´ÊäÈëÄ£¿é»òÇå³ýÄ£¿é
 				'½¨ÒÉ ¹¦ÄÜ²»ÒªÊ¹ÓÃ ´æÔÚ µ½µÚ9ÁÐ ÆÁ±Î³öÏÖ ÒÀ´ÎÏÂÀ­ÑéÖ¤¹¦ÄÜ ¹¦ÄÜÁÐ ²»¸ø³öÏÖ ÔÚTAB¶Ë
-				grdFld.CellReadonly(r, 14) = True
-				If .BaseType = CESEnum_BaseType.Ocx Then grdFld.CellReadonly(r, 8) = True
+				grdFld.CellReadonly(r, CESEnum_Fld.Special) = True
+				If .BaseType = CESEnum_BaseType.Ocx Then grdFld.CellReadonly(r, CESEnum_Fld.Hidden) = True
 			Else
 				'¼ÓÕâ¸öÈ¥³ý´æ»úÀÛ²»ÄÜ²å¸Ä±äÁÐ
-				grdFld.CellReadonly(r, 8) = False  '´æ»úÀÛ ÓÉÓÚ ÒÀ´ÎÏÂÀ­ÑéÖ¤¹¦ÄÜ¿¿µ½¶þ¼¶¼¯³ÉÀï
-				grdFld.CellReadonly(r, 7) = False
-				grdFld.CellReadonly(r, 11) = False
-				grdFld.CellReadonly(r, 14) = v
+				grdFld.CellReadonly(r, CESEnum_Fld.Hidden) = False  '´æ»úÀÛ ÓÉÓÚ ÒÀ´ÎÏÂÀ­ÑéÖ¤¹¦ÄÜ¿¿µ½¶þ¼¶¼¯³ÉÀï
+				grdFld.CellReadonly(r, CESEnum_Fld.NoEdit) = False
+				grdFld.CellReadonly(r, CESEnum_Fld.NoClear) = False
+				grdFld.CellReadonly(r, CESEnum_Fld.Special) = v
 
 			End If	   	'ÓÐTABÒ³ »¹ÄÜÓÐ´æ»ú ÔÊÐí Óë ²»Ó¦ÓÃÔÚTAB Ê±TABÒ³µÄ±ØÒªÐÔ
 			If .OrdNo > 0 Then
@@ -92,7 +92,7 @@ Partial Friend Class frmDgn_Tables
 			End If
 
 			' Primary key rows always lock column 6.
-			If rf.IsPk Then grdFld.CellReadonly(r, 6) = True
+			If rf.IsPk Then grdFld.CellReadonly(r, CESEnum_Fld.NotNull) = True
 		End With
 	End Sub
 
@@ -239,11 +239,11 @@ NextFld:
 		Dim r, i As Integer
 		r = grdFld.CurrentRowIndex
 		' Column 17 holds the field Id, in the position SetRow writes it.
-		If grdFld.Text(r, 17) = CStr(id) Then Exit Sub
+		If grdFld.Text(r, CESEnum_Fld.FldId) = CStr(id) Then Exit Sub
 
 		With grdFld
 			For i = 0 To .RowCount - 1
-				If grdFld.Text(i, 17) = CStr(id) Then
+				If grdFld.Text(i, CESEnum_Fld.FldId) = CStr(id) Then
 					grdFld.SelectedRow(i)
 					Exit For
 				End If

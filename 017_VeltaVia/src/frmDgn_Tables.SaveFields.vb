@@ -64,13 +64,13 @@ Partial Class frmDgn_Tables
         For i = 0 To rcount - 1
             ' Column 19 holds the name as last saved, and a field's name is re-validated only
             ' when it differs from this.
-            olds = grdFld.Text(i, 19)
-            bt = "Fld|" & grdFld.Text(i, 17)
+            olds = grdFld.Text(i, CESEnum_Fld.OldName)
+            bt = "Fld|" & grdFld.Text(i, CESEnum_Fld.FldId)
             ft = m_oTab.Fields.Item(bt)
             ft_bak = ft
 
-            sFldName = modValid.ClearObjName(grdFld.Text(i, 2))
-            grdFld.Text(i, 2) = sFldName
+            sFldName = modValid.ClearObjName(grdFld.Text(i, CESEnum_Fld.FldName))
+            grdFld.Text(i, CESEnum_Fld.FldName) = sFldName
             If sFldName = "" Then
                 grdFld.CurrentCell = grdFld.Rows(i).Cells(LoadResString(14524))
                 grdFld.Focus()
@@ -122,10 +122,10 @@ Partial Class frmDgn_Tables
 
             ' Flag columns store the text of resource 11360 for true; any other text means
             ' false.
-            ft.IsPk = IIf(grdFld.Text(i, 1) = LoadResString(11360), True, False)
+            ft.IsPk = IIf(grdFld.Text(i, CESEnum_Fld.Pk) = LoadResString(11360), True, False)
 
             'Check for Rng
-            sRng = UCase(grdFld.Text(i, 3))
+            sRng = UCase(grdFld.Text(i, CESEnum_Fld.Rng))
             ' The range is reparsed only when its upper-cased text differs. RngBound fills the
             ' four bounds and the detail used in the error message.
             If UCase(ft.DataRng) <> sRng Then
@@ -142,7 +142,7 @@ Partial Class frmDgn_Tables
 
             ' Linked-server tables never take a data type from the grid.
             If Not m_oTab.InLinkServer Then
-                sType = grdFld.Text(i, 4)
+                sType = grdFld.Text(i, CESEnum_Fld.DataType)
                 If ft.DataType <> sType Then
                     ft.DataType = sType
 
@@ -161,16 +161,16 @@ Partial Class frmDgn_Tables
             End If
 
             'Check for  other properties
-            ft.NotNull = IIf(grdFld.Text(i, 6) = LoadResString(11360), True, False)
-            ft.Locked = IIf(grdFld.Text(i, 7) = LoadResString(11360), True, False)
-            ft.Hidden = IIf(grdFld.Text(i, 8) = LoadResString(11360), True, False)
-            ft.IsFindFld = IIf(grdFld.Text(i, 9) = LoadResString(11360), True, False)
+            ft.NotNull = IIf(grdFld.Text(i, CESEnum_Fld.NotNull) = LoadResString(11360), True, False)
+            ft.Locked = IIf(grdFld.Text(i, CESEnum_Fld.NoEdit) = LoadResString(11360), True, False)
+            ft.Hidden = IIf(grdFld.Text(i, CESEnum_Fld.Hidden) = LoadResString(11360), True, False)
+            ft.IsFindFld = IIf(grdFld.Text(i, CESEnum_Fld.IsFindFld) = LoadResString(11360), True, False)
 
-            ft.NoClear = IIf(grdFld.Text(i, 11) = LoadResString(11360), True, False)
-            ft.IsMerge = IIf(grdFld.Text(i, 12) = LoadResString(11360), True, False)
+            ft.NoClear = IIf(grdFld.Text(i, CESEnum_Fld.NoClear) = LoadResString(11360), True, False)
+            ft.IsMerge = IIf(grdFld.Text(i, CESEnum_Fld.IsMerge) = LoadResString(11360), True, False)
 
             bt = ""
-            sFldAlias = modValid.ClearObjName(grdFld.Text(i, 21))
+            sFldAlias = modValid.ClearObjName(grdFld.Text(i, CESEnum_Fld.AliasName))
             ' An empty alias is stored as empty and skips both the name and duplicate checks.
             If sFldAlias <> "" Then
                 If ft.Alias <> sFldAlias Then
@@ -195,18 +195,18 @@ Partial Class frmDgn_Tables
             End If
             ft.Alias = sFldAlias
 
-            ft.Prompt = grdFld.Text(i, 22)
+            ft.Prompt = grdFld.Text(i, CESEnum_Fld.Prompt)
             ' An empty cell or the resource 27834 text both mean "no merge dependency", stored
             ' as 0.
-            If grdFld.Text(i, 13) = "" Or grdFld.Text(i, 13) = LoadResString(27834) Then
+            If grdFld.Text(i, CESEnum_Fld.MergeDependFld) = "" Or grdFld.Text(i, CESEnum_Fld.MergeDependFld) = LoadResString(27834) Then
                 ft.MergeDependFld = 0
             Else
-                ft.MergeDependFld = grdFld.Text(i, 13)
+                ft.MergeDependFld = grdFld.Text(i, CESEnum_Fld.MergeDependFld)
             End If
 
-            ft.FldSpecial = IIf(grdFld.Text(i, 14) = LoadResString(11360), True, False)
-            ft.IsVirtual = IIf(grdFld.Text(i, 15) = LoadResString(11360), True, False)
-            ft.InputFingerPrint = (grdFld.Text(i, 23) = LoadResString(11360))
+            ft.FldSpecial = IIf(grdFld.Text(i, CESEnum_Fld.Special) = LoadResString(11360), True, False)
+            ft.IsVirtual = IIf(grdFld.Text(i, CESEnum_Fld.IsVirtual) = LoadResString(11360), True, False)
+            ft.InputFingerPrint = (grdFld.Text(i, CESEnum_Fld.InputFinger) = LoadResString(11360))
 
             ' Field order follows grid row order. Any move makes the tree be rebuilt below.
             If ft.No <> i Then
@@ -214,7 +214,7 @@ Partial Class frmDgn_Tables
                 bChangedNo = True
             End If
 
-            If grdFld.Text(i, 16) = "" Then
+            If grdFld.Text(i, CESEnum_Fld.Link) = "" Then
                 ft.LinkType = Enum_LinkType.none
             End If
             ft.DtName = m_oTab.Name
@@ -280,17 +280,17 @@ Partial Class frmDgn_Tables
         If bChanged Then
             '防止改名,再改回来
             For i = 0 To grdFld.RowCount - 1
-                If grdFld.Text(i, 2) <> grdFld.Text(i, 19) Then
+                If grdFld.Text(i, CESEnum_Fld.FldName) <> grdFld.Text(i, CESEnum_Fld.OldName) Then
                     If Not bChangedNo Then
-                        tv.GetNode(NodeKey(CESEnum_tvType.Fld, grdFld.Text(i, 17))).Text = grdFld.Text(i, 2)
+                        tv.GetNode(NodeKey(CESEnum_tvType.Fld, grdFld.Text(i, CESEnum_Fld.FldId))).Text = grdFld.Text(i, CESEnum_Fld.FldName)
                     End If
 
                     ' Keeps the remembered selection's text in step with the rename so later
                     ' lookups by text still match.
-                    If m_oState.NodKey = NodeKey(CESEnum_tvType.Fld, grdFld.Text(i, 17)) Then
-                        m_oState.ItemText = grdFld.Text(i, 2)
+                    If m_oState.NodKey = NodeKey(CESEnum_tvType.Fld, grdFld.Text(i, CESEnum_Fld.FldId)) Then
+                        m_oState.ItemText = grdFld.Text(i, CESEnum_Fld.FldName)
                     End If
-                    grdFld.Text(i, 19) = grdFld.Text(i, 2)
+                    grdFld.Text(i, CESEnum_Fld.OldName) = grdFld.Text(i, CESEnum_Fld.FldName)
                 End If
             Next
         End If
@@ -388,7 +388,7 @@ Error_Handler:
         ' Remembers the current row's column 19 value so the same field is reselected after
         ' the grid is refilled.
         If grdFld.CurrentRowIndex >= 0 Then
-            sFldId = grdFld.Text(grdFld.CurrentRowIndex, 19)
+            sFldId = grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.OldName)
         End If
 
         grdFld.RowCount = nCount

@@ -242,8 +242,8 @@ ErrorHandler:
 
             m_bMonitorChange = False
 
-            grdFld.Text(grdFld.CurrentRowIndex, 10) = [oF].StdName
-            grdFld.Text(grdFld.CurrentRowIndex, 20) = CStr([oF].StdId)
+            grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.StdName) = [oF].StdName
+            grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.StdId) = CStr([oF].StdId)
 
             m_bMonitorChange = True
 
@@ -285,7 +285,7 @@ ErrorHandler:
                     Next
             End Select
 
-            grdFld.Text(grdFld.CurrentRowIndex, 16) = s
+            grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.Link) = s
 
             m_bMonitorChange = True
 
@@ -311,8 +311,8 @@ ErrorHandler:
 
             ' When column 24 already shows this class name, the write below changes nothing, so
             ' MultiCellChanged is called for the row directly.
-            If grdFld.Text(grdFld.CurrentRowIndex, 24) = GetFontClassName(clsT) Then MultiCellChanged(grdFld.CurrentRowIndex, 24)
-            grdFld.Text(grdFld.CurrentRowIndex, 24) = GetFontClassName(clsT)
+            If grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.DataFormat) = GetFontClassName(clsT) Then MultiCellChanged(grdFld.CurrentRowIndex, 24)
+            grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.DataFormat) = GetFontClassName(clsT)
 
             m_bMonitorChange = True
 
@@ -349,10 +349,10 @@ ErrorHandler:
                 Exit Sub
             End If
 
-            CurName = grdFld.Text(Row, 19)
+            CurName = grdFld.Text(Row, CESEnum_Fld.OldName)
             ' The field reference id is column 17, then ES_TAB, then the field's BaseFldId. The
             ' table form below uses table Id, ES_TAB, DtId.
-            CurId = grdFld.Text(Row, 17) & ES_TAB & CStr(m_oTab.Fields.Item(CurName).BaseFldId)
+            CurId = grdFld.Text(Row, CESEnum_Fld.FldId) & ES_TAB & CStr(m_oTab.Fields.Item(CurName).BaseFldId)
         Else
             oRg = GetNowTab()
 
@@ -372,7 +372,7 @@ ErrorHandler:
 
     Private Sub ShowItemProp()
         If tabs.SelectedIndex = 1 Then
-            FldProp(grdFld.Text(grdFld.CurrentRowIndex, 19), 0)
+            FldProp(grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.OldName), 0)
         Else
             ClickTvByKey(NodeKey(CESEnum_tvType.Table, CStr(GetNowTab.Id)))
         End If

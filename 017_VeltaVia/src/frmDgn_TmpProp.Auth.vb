@@ -309,15 +309,15 @@ Partial Public Class frmDgn_TmpProp
 	''' </summary>
 	Private Sub SetAuthLink(ByVal r As Integer, ByVal c As Integer, ByVal v As Object)
 		If c = 6 Then
-			Me.GrdAuth.Text(r, 7) = v
-			Me.GrdAuth.Text(r, 8) = v
-			Me.GrdAuth.Text(r, 9) = v
+			Me.GrdAuth.Text(r, CESEnum_GrdCol.C) = v
+			Me.GrdAuth.Text(r, CESEnum_GrdCol.U) = v
+			Me.GrdAuth.Text(r, CESEnum_GrdCol.D) = v
 
-			Me.GrdAuth.Text(r, 14) = v
+			Me.GrdAuth.Text(r, CESEnum_GrdCol.SaveLocal) = v
 		End If
 
 		If c = 10 Then
-			Me.GrdAuth.Text(r, 15) = v
+			Me.GrdAuth.Text(r, CESEnum_GrdCol.Export) = v
 		End If
 
 	End Sub

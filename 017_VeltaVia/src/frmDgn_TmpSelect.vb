@@ -332,8 +332,8 @@ Public Class frmDgn_TmpSelect
             For i = 0 To GridSelect.RowCount - 1
                 ' Ids and names are appended in GridSelect row order, so their positions
                 ' correspond.
-                AppItemToList(GridSelect.Text(i, 4), rtId)
-                AppItemToList(GridSelect.Text(i, 3), rtName)
+                AppItemToList(GridSelect.Text(i, CESEnum_GSel.TmpId), rtId)
+                AppItemToList(GridSelect.Text(i, CESEnum_GSel.TmpName), rtName)
             Next
 
         Else
@@ -354,10 +354,10 @@ Public Class frmDgn_TmpSelect
         ' Reads the checkbox state as edited by this click.
         If grd.EditedFormattedValue(e.RowIndex, 0) Then
             GridSelect.RowCount += 1
-            GridSelect.SetRow(GridSelect.RowCount - 1, "", grd.Text(e.RowIndex, 1), grd.Text(e.RowIndex, 2), grd.Text(e.RowIndex, 3))
+            GridSelect.SetRow(GridSelect.RowCount - 1, "", grd.Text(e.RowIndex, CESEnum_GH.TmpNo), grd.Text(e.RowIndex, CESEnum_GH.TmpName), grd.Text(e.RowIndex, CESEnum_GH.TmpId))
             GridSelect.ImageValue(GridSelect.RowCount - 1, 1) = ImageList1.Images(0)
         Else
-            Dim nRow As Integer = GridSelect.FindRow(4, grd.Text(e.RowIndex, 3))
+            Dim nRow As Integer = GridSelect.FindRow(CESEnum_GSel.TmpId, grd.Text(e.RowIndex, CESEnum_GH.TmpId))
             If nRow <> -1 Then
                 GridSelect.Rows.RemoveAt(nRow)
             End If
@@ -388,7 +388,7 @@ Public Class frmDgn_TmpSelect
                 iRowGSel = GridSelect.FindRow(CESEnum_GSel.TmpId, grd.Text(iRowGDoc, CESEnum_GH.TmpId))
                 If iRowGSel = -1 Then '如果不存在，则添加
                     GridSelect.RowCount += 1
-                    GridSelect.SetRow(GridSelect.RowCount - 1, "", grd.Text(iRowGDoc, 1), grd.Text(iRowGDoc, 2), grd.Text(iRowGDoc, 3))
+                    GridSelect.SetRow(GridSelect.RowCount - 1, "", grd.Text(iRowGDoc, CESEnum_GH.TmpNo), grd.Text(iRowGDoc, CESEnum_GH.TmpName), grd.Text(iRowGDoc, CESEnum_GH.TmpId))
                     GridSelect.ImageValue(GridSelect.RowCount - 1, 1) = ImageList1.Images(0)
                 End If
             Else
