@@ -208,7 +208,7 @@ errH:
             ' A field node sits two levels under its table node.
             sTabToOpen = e.Node.Parent.Parent.Text
             ' The fields tab is reselected only when another tab is showing.
-            If tabs.SelectedIndex <> 1 Then nSel = 1
+            If tabs.SelectedIndex <> CESEnum_TabName.Flds Then nSel = 1
         ElseIf t = CESEnum_tvType.Grp Then
             nSel = 3
             sTabToOpen = e.Node.Parent.Text

@@ -102,7 +102,7 @@ Partial Friend Class frmDgn_Tables
             Else
                 ' A declined save resets the tab only when the caller allows it, and only if focus
                 ' did not change or the third tab is selected.
-                If bResetTab AndAlso (focusTabChanged = False Or tabs.SelectedIndex = 2) Then
+                If bResetTab AndAlso (focusTabChanged = False Or tabs.SelectedIndex = CESEnum_TabName.All) Then
                     ResetTab()
                 End If
             End If

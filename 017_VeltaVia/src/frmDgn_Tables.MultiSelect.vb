@@ -350,7 +350,7 @@ Partial Friend Class frmDgn_Tables
     Private Sub MultiMenuStatus()
 
         ' Index 1 is the fields tab. Delete is always disabled while multi-select is on.
-        If tabs.SelectedIndex <> 1 Then Exit Sub
+        If tabs.SelectedIndex <> CESEnum_TabName.Flds Then Exit Sub
 
 
         If grdFld.ChkMultiSelect = False Then Exit Sub

@@ -52,10 +52,10 @@ Partial Friend Class frmDgn_Tables
     End Sub
 
     Private Sub CheckTbrDelete()
-        If tabs.SelectedIndex = 2 Then
+        If tabs.SelectedIndex = CESEnum_TabName.All Then
             tb.Items(TB_DELTABLE).Enabled = m_oTabs.Count > 0
             tb.Items(TB_DELSTRUCTURE).Enabled = m_oTabs.Count > 0
-        ElseIf tabs.SelectedIndex = 1 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Flds Then
             ' Deleting a single field needs more than one field, so one is always left; delete-all
             ' only needs one field to exist.
             tb.Items(TB_DELFIELD).Enabled = m_oTab.Fields.Count > 1
@@ -95,15 +95,15 @@ Partial Friend Class frmDgn_Tables
     Private Sub ResetTab()
         ' Tab 0 shows table info, 1 the fields, 2 the table grid, 3 grouping and 4 sort order; any
         ' other index only shows a message.
-        If tabs.SelectedIndex = 2 Then
+        If tabs.SelectedIndex = CESEnum_TabName.All Then
             Call InitGrdTable()
-        ElseIf tabs.SelectedIndex = 0 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Table Then
             Call SetForm_TableInfo(m_oTab, False)
-        ElseIf tabs.SelectedIndex = 1 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Flds Then
             Call SetForm_InitTabFlds(m_oTab)
-        ElseIf tabs.SelectedIndex = 4 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Ord Then
             Call SetForm_TabOrdBy()
-        ElseIf tabs.SelectedIndex = 3 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Grp Then
             Call SetForm_TabGrp(m_oTab)
         Else
             MsgBox(ResourceControl.LoadResString(SID_NO_FOCUS_TAB))
@@ -111,11 +111,11 @@ Partial Friend Class frmDgn_Tables
     End Sub
 
     Private Sub CheckTbrUpDown()
-        If tabs.SelectedIndex = 2 Then
+        If tabs.SelectedIndex = CESEnum_TabName.All Then
             Call CheckCmd(grdTable)
             ' On the table grid the create and recreate commands are refreshed as well.
             Call CheckTbrCreate()
-        ElseIf tabs.SelectedIndex = 1 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Flds Then
             Call CheckCmd(grdFld)
         End If
     End Sub
@@ -305,7 +305,7 @@ Partial Friend Class frmDgn_Tables
         Dim oTab As ESRtTable
 
         With Me
-            If tabs.SelectedIndex = 1 Then
+            If tabs.SelectedIndex = CESEnum_TabName.Flds Then
                 If grdFld.ChkMultiSelect Then
                     Dim fldIds As New List(Of Integer)
                     Dim fldNames As New List(Of String)

@@ -131,9 +131,9 @@ er:
         ' ordering.
         Select Case Button.Name
             Case "up"
-                If Me.tabs.SelectedIndex = 2 Then
+                If Me.tabs.SelectedIndex = CESEnum_TabName.All Then
                     Me.grdTable.UpRow(-1)
-                ElseIf Me.tabs.SelectedIndex = 1 Then
+                ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Flds Then
                     If Me.grdFld.ChkMultiSelect Then
                         '多选上移
                         Call MultiUpDown(True)
@@ -145,9 +145,9 @@ er:
                 ' A move marks the tab as changed even on tabs that have no row list to move.
                 ChangeOn()
             Case "down"
-                If Me.tabs.SelectedIndex = 2 Then
+                If Me.tabs.SelectedIndex = CESEnum_TabName.All Then
                     Me.grdTable.DownRow(-1)
-                ElseIf Me.tabs.SelectedIndex = 1 Then
+                ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Flds Then
                     If Me.grdFld.ChkMultiSelect Then
                         '多选下移
                         Call MultiUpDown(False)
@@ -340,7 +340,7 @@ ErrorHandler:
 
         Dim Row As Integer = 0
 
-        If tabs.SelectedIndex = 1 Then
+        If tabs.SelectedIndex = CESEnum_TabName.Flds Then
             If grdFld.RowCount = 0 Then Exit Sub
             Row = grdFld.CurrentRowIndex
 
@@ -371,7 +371,7 @@ ErrorHandler:
     End Sub
 
     Private Sub ShowItemProp()
-        If tabs.SelectedIndex = 1 Then
+        If tabs.SelectedIndex = CESEnum_TabName.Flds Then
             FldProp(grdFld.Text(grdFld.CurrentRowIndex, CESEnum_Fld.OldName), 0)
         Else
             ClickTvByKey(NodeKey(CESEnum_tvType.Table, CStr(GetNowTab.Id)))
@@ -386,7 +386,7 @@ ErrorHandler:
         Dim sTmp As String
         Dim row As Integer
 
-        If Me.tabs.SelectedIndex = 2 Then
+        If Me.tabs.SelectedIndex = CESEnum_TabName.All Then
             row = Me.grdTable.CurrentRowIndex
             ' With no current row (-1), the first row is used.
             If row < 0 Then row = 0
@@ -432,13 +432,13 @@ er:
     Private Sub RefreshForm_Created(Optional created As Integer = 1)
         Dim n As Integer
 
-        If tabs.SelectedIndex = 2 Then
+        If tabs.SelectedIndex = CESEnum_TabName.All Then
             n = grdTable.CurrentRowIndex
             If n < 0 Then n = 0
             ' The created flag is written to column 3 of the current row, matching the row
             ' GetNowTab picks.
             grdTable.Text(n, 3) = CStr(created <> 0)
-        ElseIf tabs.SelectedIndex = 0 Then
+        ElseIf tabs.SelectedIndex = CESEnum_TabName.Table Then
             Me.chkCreated.Checked = created <> 0
             If m_oTab IsNot Nothing Then
                 ' Here the table's row is found by its Id in column 10, so the list stays in step
@@ -455,13 +455,13 @@ er:
 
         s = ""
         ' The table list and basic info tabs share one label.
-        If (Me.tabs.SelectedIndex = 2) Or (Me.tabs.SelectedIndex = 0) Then '基本信息
+        If (Me.tabs.SelectedIndex = CESEnum_TabName.All) Or (Me.tabs.SelectedIndex = CESEnum_TabName.Table) Then '基本信息
             s = ResourceControl.LoadResString(ES_TABBTNINFO, SRid(26899))
-        ElseIf Me.tabs.SelectedIndex = 1 Then   '字段
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Flds Then   '字段
             s = ResourceControl.LoadResString(ES_TABBTNFLDS, SRid(26911))
-        ElseIf Me.tabs.SelectedIndex = 4 Then   '排序
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Ord Then   '排序
             s = ResourceControl.LoadResString(ES_TABBTNORDER, SRid(26927))
-        ElseIf Me.tabs.SelectedIndex = 3 Then   '分组
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Grp Then   '分组
             s = ResourceControl.LoadResString(ES_TABBTNGROUP, SRid(26943))
         End If
         Return s
@@ -472,17 +472,17 @@ er:
     Private Function SaveChgOnTabs() As Boolean
         On Error GoTo er
 
-        If Me.tabs.SelectedIndex = 2 Then   '表集合
+        If Me.tabs.SelectedIndex = CESEnum_TabName.All Then   '表集合
             Call SaveTabsInfo()
-        ElseIf Me.tabs.SelectedIndex = 0 Then   '基本信息
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Table Then   '基本信息
             Call SaveTab_Info()
-        ElseIf Me.tabs.SelectedIndex = 1 Then   '字段
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Flds Then   '字段
             ' A failed field save leaves the function returning False with the tab still changed,
             ' and no recent entry is recorded.
             If Not SaveTab_Flds() Then Exit Function
-        ElseIf Me.tabs.SelectedIndex = 4 Then   '排序
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Ord Then   '排序
             Call SaveTab_Ord()
-        ElseIf Me.tabs.SelectedIndex = 3 Then   '分组
+        ElseIf Me.tabs.SelectedIndex = CESEnum_TabName.Grp Then   '分组
             Call SaveTab_Grp()
         End If
         'save recent
