@@ -149,17 +149,17 @@ ErrHandler:
          If grd.Checked(i) Then
             bHasCheck = True
             '删除掉
-            sId = grd.Text(i, 5) '5是grd的Id列
+            sId = grd.Text(i, CESEnum_GT.Id) '5是grd的Id列
             ' A row with an empty Id is not deleted and stays in the grid.
             If sId = "" Then
                '未保存过
             Else
-               nRT = CInt(grd.Text(i, 7))
+               nRT = CInt(grd.Text(i, CESEnum_GT.Type))
 
                '7是grd的Type列
                oRule = New cRuleBase
                oRule.RuleId = sId
-               oRule.RuleName = grd.Text(i, 1)
+               oRule.RuleName = grd.Text(i, CESEnum_GT.Name)
                oRule.RuleType = nRT
                oRule.RtId = m_sRtId
                ' The repository delete comes first, then the XML node, then the grid row. The tree
@@ -179,17 +179,17 @@ ErrHandler:
 
       ' With no checked row, only the current row is deleted.
       If Not bHasCheck Then
-         sId = grd.Text(grd.CurrentRowIndex, 5) '5是grd的Id列
+         sId = grd.Text(grd.CurrentRowIndex, CESEnum_GT.Id) '5是grd的Id列
          If sId = "" Then
             '未保存过
             GoTo ExitHere
          Else
-            nRT = CInt(grd.Text(grd.CurrentRowIndex, 7))
+            nRT = CInt(grd.Text(grd.CurrentRowIndex, CESEnum_GT.Type))
 
             '7是grd的Type列
             oRule = New cRuleBase
             oRule.RuleId = sId
-            oRule.RuleName = grd.Text(grd.CurrentRowIndex, 1)
+            oRule.RuleName = grd.Text(grd.CurrentRowIndex, CESEnum_GT.Name)
             oRule.RuleType = nRT
             oRule.RtId = m_sRtId
             If Not oRepo.Delete(oRule) Then
@@ -271,7 +271,7 @@ ErrHandler:
             End If
             ' Ids are joined with "|". Rows with ids a, b and c give "a|b|c", and a row with an
             ' empty Id still adds an empty slot, as in "a||c".
-            sIds = sIds & .Text(i, 5)
+            sIds = sIds & .Text(i, CESEnum_GT.Id)
          Next
       End With
 
@@ -360,7 +360,7 @@ ErrHandler:
 
    Private Sub cmdUpd_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdUpd.Click
       Dim nRT As Enum_RuleType
-      If grd.CurrentRowIndex < 0 Or grd.Text(grd.CurrentRowIndex, 1) = "" Then
+      If grd.CurrentRowIndex < 0 Or grd.Text(grd.CurrentRowIndex, CESEnum_GT.Name) = "" Then
          GoTo ExitHere
       End If
 
@@ -369,8 +369,8 @@ ErrHandler:
       Dim oNode As Xml.XmlElement
 
       On Error GoTo ErrHandler
-      nRT = CInt(grd.Text(grd.CurrentRowIndex, 7)) '7是grd的Type列
-      sId = grd.Text(grd.CurrentRowIndex, 5) '5是grd的Id列
+      nRT = CInt(grd.Text(grd.CurrentRowIndex, CESEnum_GT.Type)) '7是grd的Type列
+      sId = grd.Text(grd.CurrentRowIndex, CESEnum_GT.Id) '5是grd的Id列
       If sId = "" Then
          '未保存过
          GoTo ExitHere
@@ -842,19 +842,19 @@ ErrHandler:
 
    Private Sub SetGrid1Row(ByVal i As Integer, ByRef oNode As Xml.XmlElement)
       With Me.grd
-         .Text(i, 1) = oNode.GetAttribute(LoadResString(3205, "Name"))
-         .Text(i, 2) = oNode.GetAttribute(LoadResString(3207, "Name"))
-         .Text(i, 3) = oNode.GetAttribute(LoadResString(3208, "Name"))
-         .Text(i, 4) = oNode.GetAttribute(LoadResString(3209, "Name"))
+         .Text(i, CESEnum_GT.Name) = oNode.GetAttribute(LoadResString(3205, "Name"))
+         .Text(i, CESEnum_GT.TypeName) = oNode.GetAttribute(LoadResString(3207, "Name"))
+         .Text(i, CESEnum_GT.Action) = oNode.GetAttribute(LoadResString(3208, "Name"))
+         .Text(i, CESEnum_GT.Task) = oNode.GetAttribute(LoadResString(3209, "Name"))
 
          '第5列放ID
-         .Text(i, 5) = oNode.GetAttribute("_Id")
+         .Text(i, CESEnum_GT.Id) = oNode.GetAttribute("_Id")
          '第6列放Desc
-         .Text(i, 6) = oNode.GetAttribute("_Desc")
+         .Text(i, CESEnum_GT.Desc) = oNode.GetAttribute("_Desc")
          '第7列放RuleType
-         .Text(i, 7) = oNode.GetAttribute("_Type")
+         .Text(i, CESEnum_GT.Type) = oNode.GetAttribute("_Type")
          '第8列放AppOrder
-         .Text(i, 8) = oNode.GetAttribute("_AppOrder")
+         .Text(i, CESEnum_GT.AppOrd) = oNode.GetAttribute("_AppOrder")
       End With
    End Sub
 
@@ -871,9 +871,9 @@ ErrHandler:
          If Me.grd.RowCount > 0 Then
             ' The batch button is shown only when rows can be checked.
             cmdUpdateBatch.Visible = grd.ChkMultiSelect
-            cmdUpd.Enabled = Not (.Text(.CurrentRowIndex, 1) = "")
-            cmdDel.Enabled = Not (.Text(.CurrentRowIndex, 1) = "")
-            ShowRuleDescription(txtRule, .Text(.CurrentRowIndex, 6))
+            cmdUpd.Enabled = Not (.Text(.CurrentRowIndex, CESEnum_GT.Name) = "")
+            cmdDel.Enabled = Not (.Text(.CurrentRowIndex, CESEnum_GT.Name) = "")
+            ShowRuleDescription(txtRule, .Text(.CurrentRowIndex, CESEnum_GT.Desc))
          Else
             cmdUpdateBatch.Visible = False
             cmdUpd.Enabled = False
@@ -922,9 +922,9 @@ ErrHandler:
             If grd.Checked(i) Then
                ' The first checked row fixes the type, and every other checked row must match it.
                If selectedRuleType = -1 Then
-                  selectedRuleType = CInt(grd.Text(i, 7))
+                  selectedRuleType = CInt(grd.Text(i, CESEnum_GT.Type))
                Else
-                  If selectedRuleType <> grd.Text(i, 7) Then
+                  If selectedRuleType <> grd.Text(i, CESEnum_GT.Type) Then
                      EchoMsg(LoadResString(10680, "必须选择同种规则"))
                      Exit Sub
                   End If
@@ -936,7 +936,7 @@ ErrHandler:
          For i = 0 To grd.RowCount - 1
             If grd.Checked(i) Then
                ' Checked Ids are joined with "|" for the batch editors.
-               ruleIds = AppItemToList(grd.Text(i, 5), ruleIds, "|", False)
+               ruleIds = AppItemToList(grd.Text(i, CESEnum_GT.Id), ruleIds, "|", False)
             End If
          Next
          ' Also reached when no row is checked, since the type loop above accepts that case.

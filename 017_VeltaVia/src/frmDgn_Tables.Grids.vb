@@ -36,7 +36,7 @@ Partial Friend Class frmDgn_Tables
             If .CurrentRowIndex >= 0 Then
                 ' The current row key (the table name in hidden column 10) is read before the rows
                 ' are rebuilt, so the selection survives the refill.
-                key = .Text(.CurrentRowIndex, 10)
+                key = .Text(.CurrentRowIndex, CESEnum_Table.TableId)
             End If
             .RowCount = iNewCount
             For i As Integer = 0 To iNewCount - 1
@@ -47,10 +47,10 @@ Partial Friend Class frmDgn_Tables
                 .SetRow(i, t.Name, t.SheetName, t.Created, ResourceControl.LoadResString(STR_RtTable_Style_Prefix & (STR_TabStyle_Normal + CInt(t.Style) - 1)), t.ExtDownward, t.ExtRightward, t.Hidden, t.Alias, t.Required, t.Id, t.Name)
                 ' Column 5 is locked for dynamic styles, and column 6 for multi-line dynamic and
                 ' single-sheet static styles.
-                .CellReadonly(i, 5) = (t.Style = CESEnum_TabStyle.cCEMulLineDyn) Or (t.Style = CESEnum_TabStyle.cCESingleSheetDyn)
-                .CellReadonly(i, 6) = (t.Style = CESEnum_TabStyle.cCEMulLineDyn) Or (t.Style = CESEnum_TabStyle.cCESingleSheetStatic)
+                .CellReadonly(i, CESEnum_Table.ExtDown) = (t.Style = CESEnum_TabStyle.cCEMulLineDyn) Or (t.Style = CESEnum_TabStyle.cCESingleSheetDyn)
+                .CellReadonly(i, CESEnum_Table.ExtRight) = (t.Style = CESEnum_TabStyle.cCEMulLineDyn) Or (t.Style = CESEnum_TabStyle.cCESingleSheetStatic)
                 'alias readonly,unique
-                If t.Style = CESEnum_TabStyle.cCEMulLineDyn Then .Text(i, 9) = False : .CellReadonly(i, 9) = True
+                If t.Style = CESEnum_TabStyle.cCEMulLineDyn Then .Text(i, CESEnum_Table.Required) = False : .CellReadonly(i, CESEnum_Table.Required) = True
             Next
             .AutoResizeColumns()
             If key <> "" Then
@@ -68,7 +68,7 @@ Partial Friend Class frmDgn_Tables
         iCurRow = grdTable.CurrentRowIndex
         ' No current row gives an empty key.
         If iCurRow = -1 Then Return ""
-        key = grdTable.Text(iCurRow, 10)
+        key = grdTable.Text(iCurRow, CESEnum_Table.TableId)
         Return (key)
     End Function
     Private Sub frmDgn_Tables_FormClosing(Sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing

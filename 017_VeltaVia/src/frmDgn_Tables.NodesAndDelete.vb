@@ -382,7 +382,7 @@ Partial Friend Class frmDgn_Tables
             Dim I As Integer
             For I = 0 To grdTable.RowCount - 1
                 ' Column 10 holds the table id; only the first matching row is removed.
-                If grdTable.Text(I, 10) = tableId Then
+                If grdTable.Text(I, CESEnum_Table.TableId) = tableId Then
                     grdTable.Rows.RemoveAt(I)
                     Exit For
                 End If

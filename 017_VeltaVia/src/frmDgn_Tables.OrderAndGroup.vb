@@ -222,11 +222,11 @@ NextFld:
 		Dim r, i As Integer
 		r = grdTable.CurrentRowIndex
 		' If no row's column 10 holds the id, the selection is left unchanged.
-		If grdTable.Text(r, 10) = CStr(id) Then Exit Sub
+		If grdTable.Text(r, CESEnum_Table.TableId) = CStr(id) Then Exit Sub
 
 		With grdTable
 			For i = 0 To .RowCount - 1
-				If grdTable.Text(i, 10) = CStr(id) Then
+				If grdTable.Text(i, CESEnum_Table.TableId) = CStr(id) Then
 					grdTable.SelectedRow(i)
 					Exit For
 				End If

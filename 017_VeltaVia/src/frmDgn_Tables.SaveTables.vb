@@ -110,11 +110,11 @@ Partial Friend Class frmDgn_Tables
 		For nLoop = 0 To grdTable.RowCount - 1
 			'排序有变化，只需要用拖动的方式进行，系统会自动保存，所以TAB信息表保存时不再独立保存排序数组
 			' Need Validation
-			sNewTabName = PureString(grdTable.Text(nLoop, 1), "")
-			grdTable.Text(nLoop, 1) = sNewTabName
+			sNewTabName = PureString(grdTable.Text(nLoop, CESEnum_Table.TableName), "")
+			grdTable.Text(nLoop, CESEnum_Table.TableName) = sNewTabName
 			' Column 11 holds the name as loaded. It is the key used to find the table object and
 			' is resynced after saving.
-			sOldTabName = grdTable.Text(nLoop, 11)
+			sOldTabName = grdTable.Text(nLoop, CESEnum_Table.OldTabName)
 			If sNewTabName = "" Then
 				Err.Raise(-1, , ResourceControl.LoadResString(35983))
 			End If
@@ -144,8 +144,8 @@ Partial Friend Class frmDgn_Tables
 			End If
 			
 			AppItemToList(sNewTabName, sTabList, "，", False)
-			sAlias = ClearSpecChar(grdTable.Text(nLoop, 8))
-			grdTable.Text(nLoop, 8) = sAlias
+			sAlias = ClearSpecChar(grdTable.Text(nLoop, CESEnum_Table.AliasName))
+			grdTable.Text(nLoop, CESEnum_Table.AliasName) = sAlias
 			If sAlias <> "" And sAlias <> oTab.Alias Then
 				sMsg = ""
 				If Not Valid_ObjName(sAlias, sMsg) Then
@@ -193,10 +193,10 @@ Partial Friend Class frmDgn_Tables
 		End If
 		If bTableRenamed Then
 			For nLoop = 0 To grdTable.RowCount - 1
-				If grdTable.Text(nLoop, 11) <> grdTable.Text(nLoop, 1) Then
-					grdTable.Text(nLoop, 11) = grdTable.Text(nLoop, 1)
+				If grdTable.Text(nLoop, CESEnum_Table.OldTabName) <> grdTable.Text(nLoop, CESEnum_Table.TableName) Then
+					grdTable.Text(nLoop, CESEnum_Table.OldTabName) = grdTable.Text(nLoop, CESEnum_Table.TableName)
 					If Not bSaveTree Then
-						tv.Nodes(NodeKey(CESEnum_tvType.Table, grdTable.Text(nLoop, 10))).Text = grdTable.Text(nLoop, 1)
+						tv.Nodes(NodeKey(CESEnum_tvType.Table, grdTable.Text(nLoop, CESEnum_Table.TableId))).Text = grdTable.Text(nLoop, CESEnum_Table.TableName)
 					End If
 				End If
 			Next 

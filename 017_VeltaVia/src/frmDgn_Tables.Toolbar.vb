@@ -390,7 +390,7 @@ ErrorHandler:
             row = Me.grdTable.CurrentRowIndex
             ' With no current row (-1), the first row is used.
             If row < 0 Then row = 0
-            sTmp = grdTable.Text(row, 11)
+            sTmp = grdTable.Text(row, CESEnum_Table.OldTabName)
             If m_oTabs.ContainsKey(sTmp) Then Return m_oTabs.Item(sTmp)
         Else
             Return m_oTab
@@ -437,14 +437,14 @@ er:
             If n < 0 Then n = 0
             ' The created flag is written to column 3 of the current row, matching the row
             ' GetNowTab picks.
-            grdTable.Text(n, 3) = CStr(created <> 0)
+            grdTable.Text(n, CESEnum_Table.Created) = CStr(created <> 0)
         ElseIf tabs.SelectedIndex = CESEnum_TabName.Table Then
             Me.chkCreated.Checked = created <> 0
             If m_oTab IsNot Nothing Then
                 ' Here the table's row is found by its Id in column 10, so the list stays in step
                 ' when the flag is changed from the info tab.
                 n = grdTable.FindRow(10, m_oTab.Id, 0)
-                If n >= 0 Then grdTable.Text(n, 3) = CStr(created <> 0)
+                If n >= 0 Then grdTable.Text(n, CESEnum_Table.Created) = CStr(created <> 0)
             End If
         End If
     End Sub
