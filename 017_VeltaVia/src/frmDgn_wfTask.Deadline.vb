@@ -173,12 +173,12 @@ Partial Friend Class frmDgn_wfTask
 
         ' Row 0 is never edited. Other rows open for editing only when column 4 holds true.
         If x = 0 Then Exit Sub
-        If Not CBool(grdFlds.Text(x, 4)) Then Exit Sub
+        If Not CBool(grdFlds.Text(x, CESEnum_GrdCol.CanEdit)) Then Exit Sub
         t = grdFlds.Top
         l = grdFlds.Left
 
         If grdFlds.ColumnCount = 8 Then
-            txtData.Text = grdFlds.Text(x, 8)
+            txtData.Text = grdFlds.Text(x, CESEnum_GrdCol.AutoCommit)
             txtData.Top = grdFlds.Top
             txtData.Left = grdFlds.Left
             txtData.Visible = True
@@ -246,7 +246,7 @@ ErrH:
     End Function
 
     Private Sub txtData_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtData.TextChanged
-        grdFlds.Text(grdFlds.CurrentRowIndex, 8) = txtData.Text
+        grdFlds.Text(grdFlds.CurrentRowIndex, CESEnum_GrdCol.AutoCommit) = txtData.Text
 
     End Sub
 
@@ -291,8 +291,8 @@ ErrH:
         Dim dataType As Integer
         Dim txt As String
 
-        txt = grdFlds.Text(grdFlds.CurrentRowIndex, 3)
-        dataType = CInt(grdFlds.Text(grdFlds.CurrentRowIndex, 9))
+        txt = grdFlds.Text(grdFlds.CurrentRowIndex, CESEnum_GrdCol.FldName)
+        dataType = CInt(grdFlds.Text(grdFlds.CurrentRowIndex, CESEnum_GrdCol.BaseType))
         ' Type 1 must be numeric and type 3 must be a date, and failing either cancels leaving the
         ' box. Type 2 is not checked.
         Select Case dataType

@@ -480,7 +480,7 @@ H:
     Private Sub chkAll_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkAll.Click
         Dim i As Integer
         For i = 0 To grdFlds.RowCount - 1
-            If cboTab.Text = grdFlds.Text(i, 1) Then
+            If cboTab.Text = grdFlds.Text(i, CESEnum_GrdCol.TabName) Then
                 grdFlds.Text(i, CObj(CESEnum_GrdCol.CanEdit) + cboCol.ItemData) = CBool(chkAll.CheckState)
             End If
         Next

@@ -380,7 +380,7 @@ L1:
         If Not m_oWfTask.IfReadOnly AndAlso grdFlds.RowCount > 0 Then
             rtfId = 0
             For i = 0 To grdFlds.RowCount - 1
-                rtfId = grdFlds.Text(i, 2)
+                rtfId = grdFlds.Text(i, CESEnum_GrdCol.FldId)
                 If m_oWfTask.Flds.ContainsId(rtfId) Then
                     rt = m_oWfTask.Flds.ItemById(rtfId)
                 Else
@@ -388,14 +388,14 @@ L1:
                     rt.RtfId = rtfId
                     m_oWfTask.Flds.Add(rt)
                 End If
-                With m_oWfTask.Flds.ItemById(grdFlds.Text(i, 2))
+                With m_oWfTask.Flds.ItemById(grdFlds.Text(i, CESEnum_GrdCol.FldId))
                     ' A blank cell or the literal 否 maps to 0. Any other text maps to 1. The same
                     ' rule applies to the next three columns.
-                    .Editable = IIf(grdFlds.Text(i, 4) = "" Or grdFlds.Text(i, 4) = "否", 0, 1)
-                    .Hidden = IIf(grdFlds.Text(i, 5) = "" Or grdFlds.Text(i, 5) = "否", 0, 1)
-                    .DelData = IIf(grdFlds.Text(i, 6) = "" Or grdFlds.Text(i, 6) = "否", 0, 1)
-                    .ClearAtBack = IIf(grdFlds.Text(i, 7) = "" Or grdFlds.Text(i, 7) = "否", 0, 1)
-                    .AutoCommitData = grdFlds.Text(i, 8)
+                    .Editable = IIf(grdFlds.Text(i, CESEnum_GrdCol.CanEdit) = "" Or grdFlds.Text(i, CESEnum_GrdCol.CanEdit) = "否", 0, 1)
+                    .Hidden = IIf(grdFlds.Text(i, CESEnum_GrdCol.Hidden) = "" Or grdFlds.Text(i, CESEnum_GrdCol.Hidden) = "否", 0, 1)
+                    .DelData = IIf(grdFlds.Text(i, CESEnum_GrdCol.DelData) = "" Or grdFlds.Text(i, CESEnum_GrdCol.DelData) = "否", 0, 1)
+                    .ClearAtBack = IIf(grdFlds.Text(i, CESEnum_GrdCol.ClearAtBack) = "" Or grdFlds.Text(i, CESEnum_GrdCol.ClearAtBack) = "否", 0, 1)
+                    .AutoCommitData = grdFlds.Text(i, CESEnum_GrdCol.AutoCommit)
                     ' Style is read from the stored field, so a field created just above has the
                     ' default style.
                     If detailFld = True AndAlso Not .Style = Global.CESEnum_TabStyle.enuFld_Tab AndAlso .Editable Then
