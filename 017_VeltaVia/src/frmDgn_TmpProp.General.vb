@@ -31,7 +31,7 @@ Partial Public Class frmDgn_TmpProp
             btnDsnAuth.Visible = False
         End If
 
-        Me.TabControl.SelectedIndex = 0
+        Me.TabControl.SelectedIndex = CESEnum_TabPageIndex.General
         MyBase.ShowAndReturn()
 
         ShowAndReturn = DialogResult
@@ -160,7 +160,7 @@ Partial Public Class frmDgn_TmpProp
         txtName.Text = PubFunc.ClearSpecChar(txtName.Text)
         If txtNum.Text = "" Or txtName.Text = "" Then
             ErrorControl.EchoMsg(ResourceControl.LoadResString(52900), True)
-            TabControl.SelectedTab = TabControl.TabPages(0)
+            TabControl.SelectedTab = TabControl.TabPages(CESEnum_TabPageIndex.General)
             Exit Function
         End If
 
