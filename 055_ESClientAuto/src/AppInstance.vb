@@ -300,12 +300,12 @@ Friend Class AppInstance
     Private Shared m_iProcessId As Integer = 0
     Private Shared m_iNewHwndInExcel2013 As Integer = 0
 
-    Private Shared m_oX As Object
+    Private Shared m_oAddIn As Object
     Friend Shared Function Login(server As String, port As String, appDb As String, uid As String, pwd As String) As Boolean
-        ' The add-in object is kept in m_oX for later DealWi calls.
-        m_oX = GetAddInObject("JalbeLia.Connect")
-        If m_oX Is Nothing Then Return False
-        Dim ouserLogin = m_oX.Login(server, port, appDb, uid, pwd)
+        ' The add-in object is kept in m_oAddIn for later DealWi calls.
+        m_oAddIn = GetAddInObject("JalbeLia.Connect")
+        If m_oAddIn Is Nothing Then Return False
+        Dim ouserLogin = m_oAddIn.Login(server, port, appDb, uid, pwd)
 
         ' A rejected login quits and clears the application, so the next GetApp starts a fresh
         ' instance.
@@ -321,7 +321,7 @@ Friend Class AppInstance
         ' logged in.
         Do While iTry < 200 And bOk = False
             iTry += 1
-            bOk = m_oX.checkUserLogin(server, port, appDb, uid)
+            bOk = m_oAddIn.checkUserLogin(server, port, appDb, uid)
             If bOk = False Then System.Threading.Thread.Sleep(100)
         Loop
 
@@ -329,7 +329,7 @@ Friend Class AppInstance
         If bOk = False Then
             m_oApp.Quit()
             m_oApp = Nothing
-            m_oX = Nothing
+            m_oAddIn = Nothing
             Return False
         End If
         Try
@@ -341,8 +341,8 @@ Friend Class AppInstance
     End Function
     Friend Shared Sub DealWi(rcId As String, wiId As String)
         ' Does nothing when Login has not stored an add-in object.
-        If m_oX Is Nothing Then Exit Sub
-        m_oX.DealWi(rcId, wiId)
+        If m_oAddIn Is Nothing Then Exit Sub
+        m_oAddIn.DealWi(rcId, wiId)
     End Sub
     Friend Shared ReadOnly Property ExcelAppHwnd As Integer
         Get
