@@ -112,7 +112,7 @@ Class ViewFieldForm
                 field = mView.Fields.Item(grd.Text(i, 3))
             End If
             With field
-                .Name = FieldNameTools.hon(grd.Text(i, 2), "")
+                .Name = FieldNameTools.PureString(grd.Text(i, 2), "")
                 .RealName = .Name
                 .Expr = grd.Text(i, 1)
                 ' An empty or non-numeric base type fails this conversion and jumps to L1, which
@@ -195,7 +195,7 @@ L0:
             ' the limit and the expression.
             maxLength = 4000
             If grd.Text(i, 1).Length > maxLength Then
-                Err.Raise(-1, , Localizer.tdz(Localizer.LoadResString("54965", "字段 @ 的限定长度是 @, 赋值内容 @ 超长。"), grd.Text(i, 2), maxLength, grd.Text(i, 1)))
+                Err.Raise(-1, , Localizer.GetErrMsg(Localizer.LoadResString("54965", "字段 @ 的限定长度是 @, 赋值内容 @ 超长。"), grd.Text(i, 2), maxLength, grd.Text(i, 1)))
             End If
             For j = i + 1 To grd.RowCount - 1
                 ' Names are compared case-insensitively, both with later rows' names and with
@@ -208,14 +208,14 @@ L0:
                     grd.SetRowColor(j, 0, MyGrid.CESEnum_GrdColor.egcRed)
                 End If
             Next
-            If FieldNameTools.hoq(grd.Text(i, 2), errorText) = False Then
+            If FieldNameTools.Valid_ObjName(grd.Text(i, 2), errorText) = False Then
                 ' The failing row is selected so the user can see which name was rejected.
                 grd.SelectedRow(i)
                 Err.Raise(-1, , errorText)
             End If
         Next
         If hasDuplicate = True Then
-            Err.Raise(37040, , Localizer.tdz(Localizer.LoadResString("R37040"), duplicateNames))
+            Err.Raise(37040, , Localizer.GetErrMsg(Localizer.LoadResString("R37040"), duplicateNames))
         End If
         CheckInput = True
 L0:
