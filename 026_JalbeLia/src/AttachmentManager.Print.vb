@@ -61,7 +61,7 @@ Partial Friend Class AttachmentManager
         For Each ts As XmlElement In tsList
             ' Each sheet's pass works on the XML left by the previous pass, because expCs is
             ' reloaded from objXML every time.
-            If CDbl(XmlNames.bki(ts, XmlNames.dk.RowColSize, "", "", "0")) = 1 Then
+            If CDbl(XmlNames.Print_getPropVal(ts, XmlNames.dk.RowColSize, "", "", "0")) = 1 Then
                 Dim strXml As String = expCs.OuterXml
                 CalcEngine.GetRowColSize(strXml, CInt(ts.GetAttribute("sh")))
                 objXML.LoadXml(strXml)
@@ -450,7 +450,7 @@ ErrHandle:
         Dim ShtIdx As Integer
         xp = tp.SelectNodes("RT/Sheet")
         For Each ts In xp
-            tbname = XmlNames.bki(ts, XmlNames.dk.PaperSize, "", "", "")
+            tbname = XmlNames.Print_getPropVal(ts, XmlNames.dk.PaperSize, "", "", "")
             ' Sheets without a paper size are skipped, as are sizes up to 41 and size 256.
             If String.IsNullOrEmpty(tbname) Then
                 Continue For
@@ -461,25 +461,25 @@ ErrHandle:
             If CInt(tbname) = 256 Then
                 Continue For
             End If
-            tbname = XmlNames.bki(ts, XmlNames.dk.PaperName, "", "", "")
+            tbname = XmlNames.Print_getPropVal(ts, XmlNames.dk.PaperName, "", "", "")
             If tbname = "" Then
                 Continue For
             End If
-            cw = XmlNames.bki(ts, XmlNames.dk.PaperWidth, "", "", "")
-            ch = XmlNames.bki(ts, XmlNames.dk.PaperHeight, "", "", "")
+            cw = XmlNames.Print_getPropVal(ts, XmlNames.dk.PaperWidth, "", "", "")
+            ch = XmlNames.Print_getPropVal(ts, XmlNames.dk.PaperHeight, "", "", "")
             ' An unknown paper name is registered with this sheet's width and height, so later
             ' sheets using the same name are compared against it.
-            bHasKey = XmlNames.bjv.Contains(tbname)
+            bHasKey = XmlNames.ghPaperName.Contains(tbname)
             If bHasKey = False Then
-                XmlNames.bkf(tbname, CInt(cw), CInt(ch))
+                XmlNames.AddNewPaper(tbname, CInt(cw), CInt(ch))
             Else
                 ' The stored index is 1-based, hence the -1.
-                ShtIdx = CInt(XmlNames.bjv(tbname))
+                ShtIdx = CInt(XmlNames.ghPaperName(tbname))
                 ' Sizes are held in hundredths of a centimetre: 2100 shows as "21.00cm". A
                 ' mismatch shows both sizes and returns False, which aborts printing.
-                If XmlNames.bjw(ShtIdx - 1).bkj <> CDbl(cw) OrElse XmlNames.bjw(ShtIdx - 1).bkk <> CDbl(ch) Then
+                If XmlNames.gaPaperSize(ShtIdx - 1).x <> CDbl(cw) OrElse XmlNames.gaPaperSize(ShtIdx - 1).y <> CDbl(ch) Then
                     '大小不一样
-                    Me.EchoMsgInExcel(ErrorControl.GetErrMsg(ResourceText.GetText(28623), tbname, String.Format("{0:######0.00}", CDbl(cw) / 100) & "cm x " & String.Format("{0:######0.00}", CDbl(ch) / 100) & "cm", String.Format("{0:######0.00}", XmlNames.bjw(ShtIdx - 1).bkj / 100) & "cm x " & String.Format("{0:######0.00}", XmlNames.bjw(ShtIdx - 1).bkk / 100) & "cm"), MessageBoxIcon.Exclamation)
+                    Me.EchoMsgInExcel(ErrorControl.GetErrMsg(ResourceText.GetText(28623), tbname, String.Format("{0:######0.00}", CDbl(cw) / 100) & "cm x " & String.Format("{0:######0.00}", CDbl(ch) / 100) & "cm", String.Format("{0:######0.00}", XmlNames.gaPaperSize(ShtIdx - 1).x / 100) & "cm x " & String.Format("{0:######0.00}", XmlNames.gaPaperSize(ShtIdx - 1).y / 100) & "cm"), MessageBoxIcon.Exclamation)
                     Exit Function
                 End If
             End If
