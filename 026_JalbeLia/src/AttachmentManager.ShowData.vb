@@ -120,7 +120,7 @@ Partial Class AttachmentManager
                     ' localRules and localText go in the slots where GetTriggerRulesOnFields
                     ' passes rules and ruleText. The caller's rules and ruleText go in the slots
                     ' it uses for the barcode pair.
-                    Me.byc(table.LocalName, table.Item("F" & rtTable.Fields.Item(fieldNames(j)).Id), localRules, localText, rules, ruleText, "")  'for localrecord filling. 
+                    Me.GetTriggerObjs(table.LocalName, table.Item("F" & rtTable.Fields.Item(fieldNames(j)).Id), localRules, localText, rules, ruleText, "")  'for localrecord filling. 
                 Next j
 
             Next i
@@ -153,7 +153,7 @@ Partial Class AttachmentManager
 
             fieldNames = Split(Split(items(i), ":")(1), ",")
             For j = 0 To UBound(fieldNames)
-                Me.byc(table.LocalName, table(fieldNames(j)), rules, ruleText, barcodeRules, barcodeText, "")
+                Me.GetTriggerObjs(table.LocalName, table(fieldNames(j)), rules, ruleText, barcodeRules, barcodeText, "")
             Next j
 
         Next i
