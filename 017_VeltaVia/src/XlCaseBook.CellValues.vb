@@ -379,7 +379,7 @@ lErr:
             Dim t As XlTable
             For i = 1 To n_
                 ' Tables are taken by their 1-based position, not by key.
-                t = m_oXlTabs.Item(CObj(i))
+                t = m_oXlTabs.Item(i)
 
                 If t.Style = CESEnum_TabStyle.simple Then
                     Me.ShowData_1_(t, True)
@@ -428,7 +428,7 @@ lErr:
             n_ = m_oXlTabs.Count
             Dim t As XlTable
             For i = 1 To n_
-                t = m_oXlTabs.Item(CObj(i))
+                t = m_oXlTabs.Item(i)
                 If t.Style = CESEnum_TabStyle.simple Then
                     Me.ShowSysVarData_1_(t)
                 End If
@@ -452,7 +452,7 @@ lErr:
         Dim t As XlTable
         Dim sql As String
         For ci = 1 To cr
-            t = m_oXlTabs.Item(CObj(ci))
+            t = m_oXlTabs.Item(ci)
             ' Only byRow and byCol tables can grow, so only they are counted.
             If t.Style = CESEnum_TabStyle.byRow Or t.Style = CESEnum_TabStyle.byCol Then
 

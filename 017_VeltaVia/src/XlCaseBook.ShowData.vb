@@ -64,7 +64,7 @@ Partial Friend Class XlCaseBook
                         bExec1 = InList_(sFld, lockFlds, cstSplit)
                     End If
 
-                    oVal = rstRecord.fields(CObj(i))
+                    oVal = rstRecord.fields(i)
 
                     If f.BaseType = CESEnum_BaseType.stdFile OrElse f.BaseType = CESEnum_BaseType.stdPic OrElse f.FldSpecial OrElse f.isUrl Then
 
@@ -137,7 +137,7 @@ Partial Friend Class XlCaseBook
                 ' Only user-defined system variables with a value are written, with no lock or
                 ' unlock options.
                 If bModify AndAlso f.StdType = CESEnum_StdType.stdUserDefine Then
-                    oVal = rstRecord.fields(CObj(i))
+                    oVal = rstRecord.fields(i)
                     If Not IsNothing(oVal) Then
                         m_oOperator.Rule_StdFormula(oVal, t.SheetId, f.Rng.r1, f.Rng.c1, f.BaseType, False, False, True, False)
                     End If
@@ -215,7 +215,7 @@ Partial Friend Class XlCaseBook
                 ' and start-column tokens in it are then replaced by the computed cell.
                 s = "INSERT INTO " & CStr(IIf(f.FldSpecial, cstrCstTabCurSpecialPic, IIf(f.BaseType = CESEnum_BaseType.stdFile, cstrCstTabCurFlsPic, cstrCstTabCurDbPic))) &
                     " (SheetID, ScopeID, FieldID, or1, oc1, Path, hPic) values (" & t.SheetId & " , " & cstrQuote & m_sKk & cstrQuote & " ," _
-                    & f.fldId & "," & rstRecord.fields(CObj(0))
+                    & f.fldId & "," & rstRecord.fields(0)
                 If Not f.FldSpecial Then
                     s &= "," & QuoteSqlText_(path) & ")"
                 End If
@@ -265,7 +265,7 @@ Partial Friend Class XlCaseBook
         rstRecord = m_oDbaLocal.ExecQuery(S, ParamsRst)
         Using rstRecord
             Do While Not rstRecord.eof
-                DD_create_(CStr(rstRecord.fields(CObj(0))), CType(rstRecord.fields(CObj(1)), CESEnum_BaseType))
+                DD_create_(CStr(rstRecord.fields(0)), CType(rstRecord.fields(1), CESEnum_BaseType))
 
                 rstRecord.MoveNext()
             Loop
@@ -314,7 +314,7 @@ Partial Friend Class XlCaseBook
                     ' Binding happens only for a non-empty FieldValue and V = 0. And evaluates
                     ' both sides.
                     If CStr(rstRecord.fields("FieldValue")).ToString.Length > 0 And CInt(rstTmp.fields("V")) = 0 Then
-                        DD_bindToFld_(CInt(rstTmp.fields(CObj(9))), CInt(rstTmp.fields("or1")), CInt(rstTmp.fields("oc1")), CInt(rstTmp.fields("SheetID")), CStr(rstRecord.fields("FieldValue")), rstTmp.fields("v") <> 0, callOnOpenCase)
+                        DD_bindToFld_(CInt(rstTmp.fields(9)), CInt(rstTmp.fields("or1")), CInt(rstTmp.fields("oc1")), CInt(rstTmp.fields("SheetID")), CStr(rstRecord.fields("FieldValue")), rstTmp.fields("v") <> 0, callOnOpenCase)
                     End If
                 End If
             End Using
