@@ -136,7 +136,7 @@ Partial Friend Class frmDgn_Tables
 				If CheckDtExists(sNewTabName) Then
 					grdTable.CurrentCell = grdTable.Rows(nLoop).Cells(1)
 					grdTable.Focus()
-					Err.Raise(-1, , GetErrMsg(ResourceControl.LoadResString(35854), CObj(nLoop), sNewTabName))
+					Err.Raise(-1, , GetErrMsg(ResourceControl.LoadResString(35854), nLoop, sNewTabName))
 				End If
 				AppItemToList(CStr(oTab.Id), sId, ",", False)
 				AppItemToList(CStr(oTab.DtId), sDtId, ",", False)
@@ -302,6 +302,6 @@ Partial Friend Class frmDgn_Tables
 		nShortenLen = DefLen
 		If CDbl(ResourceControl.LoadResString(35615)) = 8 Then nShortenLen = nShortenLen * 2
 		If Len(sTabName) > nShortenLen Then sTabName = Strings.Left(sTabName, nShortenLen) & "..."
-		Return GetErrMsg(ResourceControl.LoadResString(35580, "Name"), CObj(sTabName))
+		Return GetErrMsg(ResourceControl.LoadResString(35580, "Name"), sTabName)
 	End Function
 End Class
