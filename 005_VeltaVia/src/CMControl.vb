@@ -381,7 +381,7 @@ Public Class CMControl
         ' Kept above all other windows so the save choice is not hidden behind the host window.
         frmUI.TopMost = True
         ' Both outcomes are handled the same; the result lives only in the ByRef arguments.
-        If frmUI.ShowAndReturn(rtId, rtName, wftId, nextwfts, saveLocal, localFileName, fileFormat, isReadonly, tmpChoice, temporary, nextWftsUsers) <> 0 Then
+        If frmUI.ShowAndReturn(rtId, rtName, wftId, nextwfts, saveLocal, localFileName, fileFormat, isReadonly, tmpChoice, temporary, nextWftsUsers) <> DialogResult.None Then
         Else
 
         End If
@@ -436,7 +436,7 @@ Public Class CMControl
         Dim frmUI1 As VeltaVia.frmRun_PopSign
         frmUI1 = New VeltaVia.frmRun_PopSign
         ' Any non-zero result counts as a confirmed signature, not only DialogResult.OK.
-        If frmUI1.ShowAndReturn(useSignPad, useHW, SignId, SignName, SignPath) <> 0 Then
+        If frmUI1.ShowAndReturn(useSignPad, useHW, SignId, SignName, SignPath) <> DialogResult.None Then
             Return True
         Else
             Return False

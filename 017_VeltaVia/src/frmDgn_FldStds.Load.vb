@@ -348,7 +348,7 @@ ErrHand:
 
     Private Sub AddData()
         If m_iStdType = CESEnum_StdType.StdType_Enum OrElse m_iStdType = CESEnum_StdType.StdType_2DBarcode Then  '下拉框的刷新界面
-            chkRefresh.Checked = 0
+            chkRefresh.Checked = False
         End If
 
         ' Dropdown and yes/no standards have no binding grid to fill.

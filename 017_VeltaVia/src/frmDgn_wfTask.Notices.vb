@@ -465,11 +465,11 @@ H:
     ''' Clears chkAll so it does not show the state applied to the previous table or column.
     ''' </summary>
     Private Sub cboTab_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboTab.SelectedIndexChanged
-        chkAll.Checked = 0
+        chkAll.Checked = False
     End Sub
 
     Private Sub cboCol_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboCol.SelectedIndexChanged
-        chkAll.Checked = 0
+        chkAll.Checked = False
     End Sub
 
     ''' <summary>
