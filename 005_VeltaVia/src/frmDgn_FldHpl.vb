@@ -128,14 +128,14 @@ Friend Class frmDgn_FldHpl
 		Dim formatName As String
 		With grdPara
 			.ClearCols()
-			.AddCol(ResourceControl.LoadResString(35423, "来自::"), 200, 4, 0)
-			.AddCol("", 50, 0)
+			.AddCol(ResourceControl.LoadResString(35423, "来自::"), 200, MyGrid.CESEnum_GridColEditStyle.eStylePopup, MyGrid.CESEnum_GridColDataType.eColIsString)
+			.AddCol("", 50, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral)
 			
             formatName = IIf(linkType = Enum_LinkType.eEdCel_ToUrl, 25654, IIf(linkType = Enum_LinkType.eEdCel_ToDisc_ForceFillCol, 29454, 25656))
             If cboLinkType.ItemData = Enum_LinkType.eEdCel_ToTmp_Column Or cboLinkType.ItemData = Enum_LinkType.eEdCel_ToTmp_RowCol Then
-                .AddCol(ResourceControl.LoadResString("35425" & formatName), 200, 4, 0)
+                .AddCol(ResourceControl.LoadResString("35425" & formatName), 200, MyGrid.CESEnum_GridColEditStyle.eStylePopup, MyGrid.CESEnum_GridColDataType.eColIsString)
             Else
-                .AddCol(ResourceControl.LoadResString("35424" & formatName), 200, 1, 0)
+                .AddCol(ResourceControl.LoadResString("35424" & formatName), 200, MyGrid.CESEnum_GridColEditStyle.eStyleText, MyGrid.CESEnum_GridColDataType.eColIsString)
             End If
 			' Zero-width columns hold the field ids behind the visible names.
 			.AddCol("hide参数域非RtId", 0)
@@ -143,8 +143,8 @@ Friend Class frmDgn_FldHpl
             ' Only template links get Match and Fill columns. ChangeGrdPara exits early for the
             ' other types, so it never removes columns that are not there.
             If Not (linkType = Enum_LinkType.eEdCel_ToUrl Or linkType = Enum_LinkType.eEdCel_ToDisc_ForceFillCol) Then
-                .AddCol(ResourceControl.LoadResString(35427, "是否匹配::"), 0, 0)
-                .AddCol(ResourceControl.LoadResString(35428, "是否Fill::"), 0, 0)
+                .AddCol(ResourceControl.LoadResString(35427, "是否匹配::"), 0, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral)
+                .AddCol(ResourceControl.LoadResString(35428, "是否Fill::"), 0, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral)
             End If
 			.RowCount = 0
 			' Leaves one row, pre-filled with the current field as source.
@@ -159,7 +159,7 @@ Friend Class frmDgn_FldHpl
 			.ClearCols()
 			.AddCol("", 0)
             .AddCol(ResourceControl.LoadResString(29420), 250)
-            .AddCol(ResourceControl.LoadResString(29421), 250, 4)
+            .AddCol(ResourceControl.LoadResString(29421), 250, MyGrid.CESEnum_GridColEditStyle.eStylePopup)
 			.AddCol("", 0)
 			.AddCol("", 0)
 			.AddCol("", 0)
@@ -766,8 +766,8 @@ ErrHandle:
 				' start empty, so existing Match and Fill ticks are dropped.
 				.Columns.RemoveAt(grdPara.ColumnIndex(7))
 				.Columns.RemoveAt(grdPara.ColumnIndex(6))
-				.AddCol(ResourceControl.LoadResString(35427, "是否匹配"), 60, 2)
-				.AddCol(ResourceControl.LoadResString(35428, "是否填充"), 60, 2)
+				.AddCol(ResourceControl.LoadResString(35427, "是否匹配"), 60, MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox)
+				.AddCol(ResourceControl.LoadResString(35428, "是否填充"), 60, MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox)
 			Else
                 If grdPara.ColumnCount = 0 Then Exit Sub
 				ck1 = New DataGridViewCheckBoxColumn
@@ -775,8 +775,8 @@ ErrHandle:
 				ck1.Width = 0
 				.Columns.RemoveAt(grdPara.ColumnIndex(7))
 				.Columns.RemoveAt(grdPara.ColumnIndex(6))
-				.AddCol(ResourceControl.LoadResString(35427, "hide是否匹配"), 0, 0)
-				.AddCol(ResourceControl.LoadResString(35428, "hide是否填充"), 0, 0)
+				.AddCol(ResourceControl.LoadResString(35427, "hide是否匹配"), 0, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral)
+				.AddCol(ResourceControl.LoadResString(35428, "hide是否填充"), 0, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral)
 			End If
 		End With
 		chkIgnoreFill.Visible = cboOpenType.ItemData = 3

@@ -435,7 +435,7 @@ ErrHandler:
         With grdval
             .ClearCols()
             .MultiSelect = True
-            .AddCol(LoadResString(24017), 300, 1, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(LoadResString(24017), 300, MyGrid.CESEnum_GridColEditStyle.eStyleText, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
 
             ' A new list starts with one empty row to type into.
             .RowCount = 1

@@ -101,11 +101,11 @@ errH:
     Private Sub InitGrdHead()
         With grd
             .ClearCols()
-            .AddCol(LoadResString(27535), 250, 0, 0, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal)
-            .AddCol(LoadResString(27536), 400, 0, 0, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal)
+            .AddCol(LoadResString(27535), 250, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal)
+            .AddCol(LoadResString(27536), 400, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal)
             ' This zero-width column holds the DfId that SetRow writes; btnDel reads it back from
             ' column 3.
-            .AddCol("", 0, 0, 0, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal)
+            .AddCol("", 0, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString, System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter, -1, System.Windows.Forms.DataGridViewColumnSortMode.Automatic, False, True, False, "", System.Windows.Forms.DataGridViewImageCellLayout.Normal)
         End With
 
         Call InitGrdData()

@@ -86,9 +86,9 @@ Friend Class frmDgn_ShowInitAutoId
     Private Sub InitGrd()
         With grd
             .ClearCols()
-            .AddCol(LoadResString(FILE_STD_ID, "标识"), 150, 0, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol(LoadResString(FILE_MAX_ID, "最大标识"), 150, 0, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol(LoadResString(FILE_NEXT_ID, "下一标识"), 150, 0, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(LoadResString(FILE_STD_ID, "标识"), 150, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(LoadResString(FILE_MAX_ID, "最大标识"), 150, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(LoadResString(FILE_NEXT_ID, "下一标识"), 150, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
         End With
     End Sub
 End Class

@@ -36,20 +36,20 @@ Partial Friend Class frmDgn_Tables
             .AddCol(LoadResString("Input Mode"), 90, MyGrid.CESEnum_GridColEditStyle.Num, , DataGridViewContentAlignment.MiddleCenter)
             .AddCol(LoadResString("Max/Min Characters"), 60, MyGrid.CESEnum_GridColEditStyle.Num, , DataGridViewContentAlignment.MiddleCenter)
             .AddCol(LoadResString("Max/Min Characters Policy"), 90, MyGrid.CESEnum_GridColEditStyle.Num, , DataGridViewContentAlignment.MiddleCenter)
-            .AddCol(LoadResString("Default Values"), 120, 4, , DataGridViewContentAlignment.MiddleCenter)
-            .AddCol(LoadResString("Required"), 80, 2, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Default Values"), 120, MyGrid.CESEnum_GridColEditStyle.eStylePopup, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Required"), 80, MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox, , DataGridViewContentAlignment.MiddleCenter)
 
             If t.Style = CESEnum_TabStyle.Appendix Then
                 .AddCol(LoadResString("FontBold"), 0, MyGrid.CESEnum_GridColEditStyle.Normal, , DataGridViewContentAlignment.MiddleCenter)
                 .AddCol(LoadResString("FontBold_en", "FontBold"), 0, MyGrid.CESEnum_GridColEditStyle.DropdownList, , DataGridViewContentAlignment.MiddleCenter)
             Else
-                .AddCol(LoadResString("Multi-Line Column"), 60, 2, , DataGridViewContentAlignment.MiddleCenter)
-                .AddCol(LoadResString("Multi-Line Column_en", "Multi-Line Column"), 60, 3, , DataGridViewContentAlignment.MiddleCenter)
+                .AddCol(LoadResString("Multi-Line Column"), 60, MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox, , DataGridViewContentAlignment.MiddleCenter)
+                .AddCol(LoadResString("Multi-Line Column_en", "Multi-Line Column"), 60, MyGrid.CESEnum_GridColEditStyle.eStyleDropDown, , DataGridViewContentAlignment.MiddleCenter)
             End If
 
-            .AddCol(LoadResString("Amount Length"), 90, 2, , DataGridViewContentAlignment.MiddleCenter)
-            .AddCol(LoadResString("Decimal Places (BUD)", "Decimal Places"), 90, 2, , DataGridViewContentAlignment.MiddleCenter)
-            .AddCol(LoadResString("Check-box Output"), 120, 4, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Amount Length"), 90, MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Decimal Places (BUD)", "Decimal Places"), 90, MyGrid.CESEnum_GridColEditStyle.eStyleCheckBox, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Check-box Output"), 120, MyGrid.CESEnum_GridColEditStyle.eStylePopup, , DataGridViewContentAlignment.MiddleCenter)
 
             ' These blank, zero-width columns still count toward column positions; column 17 is
             ' the second of them and holds the field Id.
@@ -58,11 +58,11 @@ Partial Friend Class frmDgn_Tables
             .AddCol("", 0, MyGrid.CESEnum_GridColEditStyle.Normal, , DataGridViewContentAlignment.MiddleCenter)
             .AddCol("", 0, MyGrid.CESEnum_GridColEditStyle.Normal, , DataGridViewContentAlignment.MiddleCenter)
 
-            .AddCol(LoadResString("Site"), 120, 1, , DataGridViewContentAlignment.MiddleCenter)
-            .AddCol(LoadResString("Default Site"), 80, 1, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Site"), 120, MyGrid.CESEnum_GridColEditStyle.eStyleText, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Default Site"), 80, MyGrid.CESEnum_GridColEditStyle.eStyleText, , DataGridViewContentAlignment.MiddleCenter)
             .AddCol("", 0, MyGrid.CESEnum_GridColEditStyle.Normal, , DataGridViewContentAlignment.MiddleCenter)
 
-            .AddCol(LoadResString("Repeated Occurence", "Repeated Occurence(DEL)"), 120, 4, , DataGridViewContentAlignment.MiddleCenter)
+            .AddCol(LoadResString("Repeated Occurence", "Repeated Occurence(DEL)"), 120, MyGrid.CESEnum_GridColEditStyle.eStylePopup, , DataGridViewContentAlignment.MiddleCenter)
 
             ' Rows are dropped because the column layout was just rebuilt.
             .RowCount = 0

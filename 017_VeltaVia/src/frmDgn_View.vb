@@ -388,8 +388,8 @@ ErrHandle:
         Dim oDoc As Xml.XmlDocument
         With Me.grdAcl
             .ClearCols()
-            .AddCol(ResourceControl.LoadResString(g_iBaseCtlResMin + 55, "设计者"), 200, 0, 0)
-            .AddCol("未用", 0, 0, 0)
+            .AddCol(ResourceControl.LoadResString(g_iBaseCtlResMin + 55, "设计者"), 200, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString)
+            .AddCol("未用", 0, MyGrid.CESEnum_GridColEditStyle.eStyleGeneral, MyGrid.CESEnum_GridColDataType.eColIsString)
             .RowCount = 0
         End With
         With Me.cboDirectSql

@@ -495,18 +495,18 @@ Partial Friend Class frmDgn_wfTask
         'ESP-3431:条件设置dropdown是包括字段的（中文名在前）
         With Me.grdFlds
             .ClearCols()
-            .AddCol(ResourceControl.LoadResString("39342"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, , , , , True)
-            .AddCol(ResourceControl.LoadResString("39358"), 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, , , , , True)
-            .AddCol(ResourceControl.LoadResString("39378"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, , , , , True)
-            .AddCol(ResourceControl.LoadResString("39394"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, 0, , , , , True)
-            .AddCol(ResourceControl.LoadResString("39410"), 60, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, 0, , , , , True)
-            .AddCol(ResourceControl.LoadResString("39426"), 100, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, 0, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39342"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39358"), 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39378"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39394"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39410"), 60, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39426"), 100, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
             .AddCol(ResourceControl.LoadResString("39442", "39476"), _
-                        IIf((Me.chkSaveRetData.Enabled And Me.chkSaveRetData.Checked), 100, 0), Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, 0, , , , , True)
+                        IIf((Me.chkSaveRetData.Enabled And Me.chkSaveRetData.Checked), 100, 0), Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
 
-            .AddCol(ResourceControl.LoadResString("39472"), 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Lock, 0, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39472"), 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Lock, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
             '20141212-YD35791-审批流程--字段配置中，表单字段太多下拉列表太小，不方便查看
-            .AddCol(ResourceControl.LoadResString("39488"), 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, , , , , True)
+            .AddCol(ResourceControl.LoadResString("39488"), 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, , , , , True)
 
             lCount = m_oWftFlds.Count()
 
@@ -580,12 +580,12 @@ Partial Friend Class frmDgn_wfTask
         With Me.grdTrans
             .RowCount = 0
             .ClearCols()
-            .AddCol(ResourceControl.LoadResString("39538"), 120, Ocx11.MyGrid.CESEnum_GridColEditStyle.Lock, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol("", 60, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol(ResourceControl.LoadResString("39554"), 100, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol(ResourceControl.LoadResString("39570"), 100, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol("39586", 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
-            .AddCol(ResourceControl.LoadResString("39594"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, 0, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(ResourceControl.LoadResString("39538"), 120, Ocx11.MyGrid.CESEnum_GridColEditStyle.Lock, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol("", 60, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(ResourceControl.LoadResString("39554"), 100, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(ResourceControl.LoadResString("39570"), 100, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol("39586", 0, Ocx11.MyGrid.CESEnum_GridColEditStyle.Manual, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
+            .AddCol(ResourceControl.LoadResString("39594"), 80, Ocx11.MyGrid.CESEnum_GridColEditStyle.Combo, MyGrid.CESEnum_GridColDataType.eColIsString, DataGridViewContentAlignment.MiddleCenter, -1, DataGridViewColumnSortMode.Automatic, False, True, False, "", DataGridViewImageCellLayout.Normal)
             .RowCount = 0
         End With
 
