@@ -1,7 +1,7 @@
 Imports System.Resources
 
 ''' <summary>
-''' Declarations that the FSet files use and that no file of the project holds.
+''' Declarations that the FSet files use.
 ''' </summary>
 Friend Module CalcHelpers
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Resource ids and keys that the dialogs name and no file declares. An id is a key into this library's own resources
+''' Resource ids and keys that the dialogs name. An id is a key into this library's own resources
 ''' (ResourceControl.LoadResString); an id that is not there gives the caller's default text.
 ''' </summary>
 Public Module ResIds
@@ -199,8 +199,8 @@ Public Module RuleDescIds
 End Module
 
 ''' <summary>
-''' Ids into VeltaVia's string table (not in the repository) that the dialogs and the facade pass to LoadResString and
-''' nothing declares: each id is its own name, so an absent text gives the caller's default.
+''' Ids into VeltaVia's string table (not in the repository) that the dialogs and the facade pass to LoadResString:
+''' each id is its own name, so an absent text gives the caller's default.
 ''' </summary>
 Public Module TextIds
     Public Const CES_RESOURCE_FILE_TABLE_CAPTION As String = "CES_RESOURCE_FILE_TABLE_CAPTION"

@@ -2,8 +2,8 @@ Imports Microsoft.Office.Interop.Excel
 
 ''' <summary>
 ''' IOperator on Excel: the add-in's operator on the host (m_oXl), which ConnectBase creates and holds with its events,
-''' the facade and the case book call late-bound as g_oOperator, and ObtaTor's events reach through AppState. Written
-''' from its callers: the ribbon's state (CustomUIState's commands), the host's settings while signed in, its workbooks.
+''' the facade and the case book call late-bound as g_oOperator, and ObtaTor's events reach through AppState. It holds
+''' the ribbon's state (CustomUIState's commands), the host's settings while signed in, its workbooks.
 ''' </summary>
 Public Class xlOperator
     ''' <summary>The host pasted values only (the add-in's paste menu).</summary>

@@ -9,7 +9,7 @@ using MiviBex.Common;
 namespace MiviBex.BLL
 {
     /// <summary>
-    /// The data access of 061's classes (written from their callers): SQL texts whose ~1, ~2 … stand for the
+    /// The data access of 061's classes: SQL texts whose ~1, ~2 … stand for the
     /// arguments, run through DBWrapper on the database of the session's application.
     /// </summary>
     public static class CDAL

@@ -1,7 +1,7 @@
 namespace MiviBex.BLL
 {
     /// <summary>
-    /// The SQL texts of 061's classes (written from their callers, over the application's tables); ~n is the
+    /// The SQL texts of 061's classes (over the application's tables); ~n is the
     /// n-th argument of CDAL, {Std_Cd} the standard that the caller puts in.
     /// </summary>
     public static class CSql_SERIA

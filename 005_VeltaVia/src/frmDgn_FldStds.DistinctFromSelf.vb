@@ -1,4 +1,4 @@
-''' <summary>frmDgn_FldStds's member that its files call and none holds.</summary>
+''' <summary>frmDgn_FldStds's "distinct from itself" option.</summary>
 Partial Friend Class frmDgn_FldStds
     ''' <summary>Shows or hides the "distinct from itself" option (the combo table style hides it, frmDgn_FldStds.ShowControl).</summary>
     Private Sub ShowChkDistinctFromSelf(ByVal show As Boolean)

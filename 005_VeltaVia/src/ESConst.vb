@@ -145,7 +145,7 @@ End Enum
 ''' <summary>The facade's event when the host's Excel closes (CveltaVia.onCloseExcel).</summary>
 Public Delegate Sub onCloseExcelEventHandler()
 
-''' <summary>Separators and ids of ModUIFunc and the data helpers that nothing declares.</summary>
+''' <summary>Separators and ids of ModUIFunc and the data helpers.</summary>
 Public Module UIConst
     ''' <summary>A rule's task ids and task names are comma-joined lists, as the core stores them (TIds, TNames).</summary>
     Public Const g_strCharSeparate As String = ","

@@ -1,12 +1,12 @@
 ''' <summary>
-''' The names the case book (XlCaseBook and 026's pieces), CVbaPub and the facade CveltaVia use that no file declares,
-''' each from its callers. The local tables are those the core's LocalDB creates (case_pic, case_link, the template's
+''' The names the case book (XlCaseBook and 026's pieces), CVbaPub and the facade CveltaVia use. The local
+''' tables are those the core's LocalDB creates (case_pic, case_link, the template's
 ''' ES_Rtts/ES_Rtfs/ES_RtfLink); the print XML is the one ModPrint and the print dialog write (tab[@sn]/sheet[@sn] with
 ''' PROPERTY[@PN] nodes). The print layout's XPath pieces have no writer here: each has the value its name gives, used
 ''' alike by every reader (a table node tab[@tabId][@tabName] under the canvas, its form items with "r"/"c" + Begin,
 ''' End, Min, Max attributes, the single cell node with row/rank/col/colrank entries).
 ''' </summary>
-Friend Module CaseBookGaps
+Friend Module CaseBookNames
     ''' <summary>The kk column of the case's local tables (the key F_delLocalTabBykk deletes by) and the SelectTable
     ''' parameter of a case's rows.</summary>
     Friend Const C_SQL_FIELD_CASE_Kk As String = ESConst.MainFieldName

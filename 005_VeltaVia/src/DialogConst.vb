@@ -1,5 +1,5 @@
 ''' <summary>
-''' Names the dictionary, view-class and system-variable dialogs use and nothing declares: ids into VeltaVia's string
+''' Names the dictionary, view-class and system-variable dialogs use: ids into VeltaVia's string
 ''' table (not in the repository; LoadResString gives the caller's default text), and separators.
 ''' </summary>
 Friend Module DialogConst

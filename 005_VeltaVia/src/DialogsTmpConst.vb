@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Names the template, table, field-standard and dictionary dialogs use (frmDgn_Tmp*, frmDgn_Tables, frmDgn_FldStds,
-''' frmAdm_*) and nothing declares, written from their callers.
+''' frmAdm_*).
 ''' </summary>
 Friend Module DialogsTmpConst
     ''' <summary>Joins a field's standards' ids and names (frmDgn_FldStds), as the core's ESRtField.StdName joins them.</summary>
