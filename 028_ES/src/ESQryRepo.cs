@@ -939,7 +939,7 @@ public class ESQryRepo : cBORepo
         }
     }
     /// <summary>
-    /// bgi regenerates the spec, and x.Spec must not be empty afterwards or the save aborts with
+    /// BuildSpec regenerates the spec, and x.Spec must not be empty afterwards or the save aborts with
     /// x.ErrInfo. A query without an Id takes the next SysIdStdId value.
     /// </summary>
     private bool AddQry(ref cESQry x)
@@ -1763,7 +1763,7 @@ public class ESQryRepo : cBORepo
         bool b = false;
         try
         {
-            // bgi regenerates the specs, optionally replacing a table name and field names. Only
+            // BuildSpec regenerates the specs, optionally replacing a table name and field names. Only
             // the filter and spec columns of ES_FillStd, and Expr and JoinCond of each sub-tab
             // matched by StdId and DtId, are written back, in one transaction.
             x.BuildSpec(m_oConnState, replaceDtName, replaceFldNames);

@@ -256,7 +256,7 @@ public partial class cESM : BaseDBOperator
 		ESRtTable rtById = curRtTables.ItemById(cs.RttId);
 		bOTable2.Connect(localDba);
 		string text = "T" + cs.RttId;
-		// When cly is 4 the temp table carries a suffix, e.g. clr 3 and clx 7 give "T3_7" instead
+		// When Style is 4 the temp table carries a suffix, e.g. RttId 3 and HeadMark 7 give "T3_7" instead
 		// of "T3".
 		if (cs.Style == 4)
 		{

@@ -676,8 +676,8 @@ using CLDBCommon;
                 //flds为回退数据集的所有字段
                 Dictionary<int, string> dictVals = new Dictionary<int, string>();
                 // datas is a root of elements with Id and v attributes. The first v for each Id
-                // wins, and one field with that cls is removed from flds, so flds keeps only
-                // fields with no client value. E.g. flds cls 3,5,7 with Ids 5,5 gives dictVals {5}
+                // wins, and one field with that RtfId is removed from flds, so flds keeps only
+                // fields with no client value. E.g. flds RtfIds 3,5,7 with Ids 5,5 gives dictVals {5}
                 // and flds 3,7.
                 if (!string.IsNullOrEmpty(datas))
                 {
@@ -812,7 +812,7 @@ using CLDBCommon;
                 BeginTrans(ref inTrans);
                 bool exists = false;
                 exists = repo.HasWorkflow(rtId, false);
-                // The version bump and sk run only when HasWorkflow reports that a workflow exists for
+                // The version bump and UnbindWorkItems run only when HasWorkflow reports that a workflow exists for
                 // rtId.
                 if (exists)
                 {

@@ -558,7 +558,7 @@ public class cRuleWebApiWriterRepo : cRuleBaseRepo
         rule.MakeDesc();
        
             bool ret = false;
-            // bbo sets ExistsInDB on a rule loaded by GetOne, so a loaded rule is updated and a
+            // _GetBO sets ExistsInDB on a rule loaded by GetOne, so a loaded rule is updated and a
             // fresh one is added.
             if (rule.ExistsInDB)
             {
