@@ -57,6 +57,24 @@ Public Class PagesTests
         Assert.True(failed.Count = 0, String.Join(vbLf, failed))
     End Sub
 
+    ''' <summary>createPdfFile.aspx turns an exported spreadsheet of the site's chart folder into a PDF (dropping the
+    ''' spreadsheet for a PDF-only export), and leaves a folder outside the chart folder as it is.</summary>
+    <Fact>
+    Public Sub AnExportIsTurnedIntoAPdfInTheChartFolderOnly()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim outside As String = Path.Combine(Path.GetDirectoryName(m_site.Root), "exports")
+        For Each dir As String In {Path.Combine(m_site.Root, "chart", "pdf"), outside}
+            Directory.CreateDirectory(dir)
+            Using book As New NPOI.HSSF.UserModel.HSSFWorkbook(), f As FileStream = File.Create(Path.Combine(dir, "Orders(1).xls"))
+                book.CreateSheet("Orders").CreateRow(0).CreateCell(0).SetCellValue("Item")
+                book.Write(f)
+            End Using
+            m_site.Pages.Open("createPdfFile.aspx?name=Orders&num=1&fileType=1&userPath=" & Uri.EscapeDataString(dir), xhr:=True)
+        Next
+        Assert.True(File.Exists(Path.Combine(m_site.Root, "chart", "pdf", "Orders(1).pdf")) AndAlso Not File.Exists(Path.Combine(m_site.Root, "chart", "pdf", "Orders(1).xls")))
+        Assert.True(File.Exists(Path.Combine(outside, "Orders(1).xls")) AndAlso Not File.Exists(Path.Combine(outside, "Orders(1).pdf")))
+    End Sub
+
     ''' <summary>The main page's menu: its head (head.aspx) shows the banners granted to the user, each opening its menu tree
     ''' (left_begin1.aspx), which begins with the user's work items to do, done and being done.</summary>
     <Fact>

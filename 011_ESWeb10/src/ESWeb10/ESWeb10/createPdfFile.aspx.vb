@@ -41,6 +41,11 @@ Class createPdfFile
             If Mid(pTemp, Len(pTemp)) <> "\" Then
                 pTemp = pTemp + "\"
             End If
+            If Not System.IO.Path.GetFullPath(pTemp).StartsWith(System.IO.Path.GetFullPath(Server.MapPath("~/chart")).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
+                ajaxResult.Add("errNum", -1)
+                ajaxResult.Add("errMsg", "userPath")
+                GoTo retResp
+            End If
             lot = pTemp & sFileName & "(" & iNum & ")" & ".xls"
             If Not FileIO.FileSystem.FileExists(lot) Then
                 lot = pTemp & sFileName + ".xls"
