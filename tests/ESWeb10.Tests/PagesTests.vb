@@ -75,6 +75,20 @@ Public Class PagesTests
         Assert.True(File.Exists(Path.Combine(outside, "Orders(1).xls")) AndAlso Not File.Exists(Path.Combine(outside, "Orders(1).pdf")))
     End Sub
 
+    ''' <summary>FilesView.aspx shows a file of the chart folder (a link's file, as ExcelView.GetPicFileToLocal names it) by
+    ''' unpacking it into the user's folder of the cell, and unpacks no file from outside the chart folder.</summary>
+    <Fact>
+    Public Sub FilesViewUnpacksFilesOfTheChartFolderOnly()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        File.WriteAllText(Path.Combine(m_site.Root, "chart", "L7_Orders.txt"), "Item")
+        File.WriteAllText(Path.Combine(m_site.Root, "Orders.txt"), "Item")
+        m_site.Pages.Open("Appfunc/FilesView.aspx?k=fv1&ps=0-1-1&p=../chart/L7_Orders.txt")
+        m_site.Pages.Open("Appfunc/FilesView.aspx?k=fv2&ps=0-1-1&p=../Orders.txt")
+        Dim unpacked = Function(kk As String) Directory.GetFiles(Path.Combine(m_site.Root, "chart"), "Orders.txt", SearchOption.AllDirectories).Any(Function(f) f.Contains(kk & "_0-1-1"))
+        Assert.True(unpacked("fv1"))
+        Assert.False(unpacked("fv2"))
+    End Sub
+
     ''' <summary>The main page's menu: its head (head.aspx) shows the banners granted to the user, each opening its menu tree
     ''' (left_begin1.aspx), which begins with the user's work items to do, done and being done.</summary>
     <Fact>

@@ -65,6 +65,7 @@ Partial Public Class FilesView
         Dim objFile = Server.MapPath(path)
         Dim objDir = Server.MapPath(dir)
         Dim zipObj As ZipFile
+        If Not IsInsideFolder(Server.MapPath("../chart"), objFile) OrElse Not IsInsideFolder(Server.MapPath("../chart/" & thisConn.m_stateForEsCore3.loginInfo.sesId), objDir) Then Return
 
         If (File.Exists(objFile)) Then
             If (Not Directory.Exists(objDir)) Then
