@@ -75,6 +75,25 @@ Public Class PagesTests
         Assert.True(File.Exists(Path.Combine(outside, "Orders(1).xls")) AndAlso Not File.Exists(Path.Combine(outside, "Orders(1).pdf")))
     End Sub
 
+    ''' <summary>createExcelFile.aspx fills the template's workbook of the chart folder into the user's export folder and
+    ''' moves the files of the form's links (named by their place in the chart folder) beside it.</summary>
+    <Fact>
+    Public Sub AnExportTakesItsLinkedFilesIntoTheExportFolder()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Using book As New NPOI.HSSF.UserModel.HSSFWorkbook(), f As FileStream = File.Create(Path.Combine(m_site.Root, "chart", "OrdersTmp.xls"))
+            book.CreateSheet("Orders").CreateRow(0).CreateCell(0).SetCellValue("Item")
+            book.Write(f)
+        End Using
+        Dim link As String = Path.Combine(m_site.Root, "chart", "links", "L8_Terms.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(link))
+        File.WriteAllText(link, "Terms")
+        Dim answer As String = m_site.Pages.Open("RequestUrl/createExcelFile.aspx?tmpFileName=OrdersTmp.xls&name=Orders&num=1&fileType=0&picFiles=&rcSpec=" &
+            Uri.EscapeDataString(Uri.EscapeDataString("<rc><d/></rc>")) & "&tpSpec=" & Uri.EscapeDataString(Uri.EscapeDataString("<tp><ts/></tp>")) & "&linkFiles=" & Uri.EscapeDataString(link), xhr:=True)
+        Assert.True(answer.Contains("""isOk"":true"), answer)
+        Assert.False(File.Exists(link))
+        Assert.Single(Directory.GetFiles(Path.Combine(m_site.Root, "chart"), "L8_Terms.txt", SearchOption.AllDirectories))
+    End Sub
+
     ''' <summary>FilesView.aspx shows a file of the chart folder (a link's file, as ExcelView.GetPicFileToLocal names it) by
     ''' unpacking it into the user's folder of the cell, and unpacks no file from outside the chart folder.</summary>
     <Fact>
