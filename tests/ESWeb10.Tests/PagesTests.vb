@@ -94,6 +94,15 @@ Public Class PagesTests
         Assert.Single(Directory.GetFiles(Path.Combine(m_site.Root, "chart"), "L8_Terms.txt", SearchOption.AllDirectories))
     End Sub
 
+    ''' <summary>FileUpload.aspx deletes a cell's uploaded file from the chart folder.</summary>
+    <Fact>
+    Public Sub AnUploadedFileIsDeleted()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        File.WriteAllText(Path.Combine(m_site.Root, "chart", "r9_Terms.txt"), "Terms")
+        Dim answer As String = m_site.Pages.Open("RequestUrl/FileUpload.aspx?k=kk9", "file=r9_Terms.txt&OpType=DeleteFile&ExtraParas=r9%7C0-1-2", xhr:=True)
+        Assert.True(answer.Contains("""isOk"":true") AndAlso Not File.Exists(Path.Combine(m_site.Root, "chart", "r9_Terms.txt")), answer)
+    End Sub
+
     ''' <summary>FilesView.aspx shows a file of the chart folder (a link's file, as ExcelView.GetPicFileToLocal names it) by
     ''' unpacking it into the user's folder of the cell, and unpacks no file from outside the chart folder.</summary>
     <Fact>

@@ -195,7 +195,7 @@ Partial Public Class FileUpload
                     bError = True
                 End If
             Catch ex As Exception
-                sInfo += "feedback(""" & mRm.GetString("S00270") & ": " & ex.Message & """);"
+                sInfo += "feedback(""" & mRm.GetString("S00270") & ": " & HttpUtility.JavaScriptStringEncode(ex.Message) & """);"
                 bError = True
             End Try
         Else
@@ -255,7 +255,7 @@ Partial Public Class FileUpload
     Private Function chartFilePath(ByVal name As String) As String
         Dim sBase As String = System.IO.Path.GetFullPath(Server.MapPath("..") & "\chart\")
         Dim sFull As String = System.IO.Path.GetFullPath(Server.MapPath("..") & "\chart\" & name)
-        If Not sBase.EndsWith("\") Then sBase &= "\"
+        If Not sBase.EndsWith(System.IO.Path.DirectorySeparatorChar) Then sBase &= System.IO.Path.DirectorySeparatorChar
         If Not sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) OrElse sFull.Length = sBase.Length Then
             Return Nothing
         End If
