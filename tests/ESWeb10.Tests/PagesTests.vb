@@ -117,6 +117,22 @@ Public Class PagesTests
         Assert.False(unpacked("fv2"))
     End Sub
 
+    ''' <summary>The network disk's folders (NfsWrapper, as netdisk.aspx makes it from the user's folders) take a relative part
+    ''' with or without its leading separator as the same path inside the folder.</summary>
+    <Fact>
+    Public Sub ANetDiskPathWithoutALeadingSeparatorStaysInItsFolder()
+        Dim share As String = "D:\esweb10-" & Guid.NewGuid().ToString("N").Substring(0, 8) & "\share"
+        Directory.CreateDirectory(ClESNfs.NFS_Cmd.LocalPath(share & "\sub"))
+        File.WriteAllText(Path.Combine(ClESNfs.NFS_Cmd.LocalPath(share & "\sub"), "a.txt"), "a")
+        Dim nfs As New Global.ESWeb10.ESWeb10.NfsWrapper(New CESTypeConnState With {.server = "127.0.0.1", .port = 1})
+        nfs.InitServerList("<folders><folder name='docs' path='" & share & "' server='127.0.0.1' port='1' winUser='' winUserPwd='' listSub='1'/></folders>")
+        For Each p As String In {"docs|\sub", "docs|sub"}
+            Dim list = nfs.List(p)
+            Assert.True(list IsNot Nothing AndAlso list.Single()("path") = "docs|\sub\a.txt", p)
+        Next
+        Directory.Delete(Path.GetDirectoryName(ClESNfs.NFS_Cmd.LocalPath(share)), True)
+    End Sub
+
     ''' <summary>The main page's menu: its head (head.aspx) shows the banners granted to the user, each opening its menu tree
     ''' (left_begin1.aspx), which begins with the user's work items to do, done and being done.</summary>
     <Fact>

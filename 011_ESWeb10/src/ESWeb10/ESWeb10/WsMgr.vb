@@ -84,7 +84,7 @@ Public Class NfsWrapper
     ''' Splits "name|relative" and rewrites path to the relative part, so callers pass a copy. For
     ''' example, "docs|\sub\a.txt" gives folder "docs" and path "\sub\a.txt". With no "|", or "|"
     ''' first, the whole string is the name and path becomes empty. The relative part is appended to
-    ''' the folder's path with no separator added.
+    ''' the folder's path, with a separator put before it where neither has one, so it stays in that folder.
     ''' </summary>
     Private Function GetServer(ByRef path As String) As XmlDict
         If m_arrServerList Is Nothing Then
@@ -106,6 +106,9 @@ Public Class NfsWrapper
         Dim res = m_arrServerList.Find(Function(m) m("name") = name)
         If res Is Nothing Then
             Return Nothing
+        End If
+        If rightPart <> "" AndAlso Not (res("path").EndsWith("\") OrElse res("path").EndsWith("/") OrElse rightPart.StartsWith("\") OrElse rightPart.StartsWith("/")) Then
+            path = "\" & rightPart
         End If
         Return res
     End Function
