@@ -191,4 +191,14 @@ Public Class AdminTests
         Dim page As String = m_site.Pages.Open("sys/DefinedUrl.aspx")
         Assert.True(page.StartsWith("200"), page)
     End Sub
+
+    ''' <summary>A repository's log page (dmLog.aspx) shows the repository's name as text.</summary>
+    <Fact>
+    Public Sub TheLogPageShowsARepositorysNameAsText()
+        m_site.AppSql("delete from ES_DMREPOSITORY where REPOSITORY_ID = 91")
+        m_site.AppSql("insert into ES_DMREPOSITORY (REPOSITORY_ID, FOLDER_ID, NAME) values (91, 0, 'Specs & Drawings')")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim page As String = m_site.Pages.Open("dmLog.aspx?repid=91")
+        Assert.True(page.Contains(">Specs &amp; Drawings<"), page)
+    End Sub
 End Class

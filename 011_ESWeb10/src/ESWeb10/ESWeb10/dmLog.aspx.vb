@@ -98,7 +98,7 @@ Partial Public Class dmLog
                 Exit Sub
             Else
                 lblNameTitle.Text = mRm.GetString("S04039")
-                lblName.Text = doc.docName
+                lblName.Text = Web.HttpUtility.HtmlEncode(doc.docName)
             End If
         ElseIf Not String.IsNullOrEmpty(folderId) AndAlso Integer.TryParse(folderId, objId) Then
             objType = CESENUM_DMLOG_OBJTYPE.kObjIsFolder
@@ -108,7 +108,7 @@ Partial Public Class dmLog
                 Exit Sub
             Else
                 lblNameTitle.Text = mRm.GetString("S04040")
-                lblName.Text = folder.folderName
+                lblName.Text = Web.HttpUtility.HtmlEncode(folder.folderName)
             End If
         ElseIf Not String.IsNullOrEmpty(repId) AndAlso Integer.TryParse(repId, objId) Then
             objType = CESENUM_DMLOG_OBJTYPE.kObjIsRepository
@@ -118,7 +118,7 @@ Partial Public Class dmLog
                 Exit Sub
             Else
                 lblNameTitle.Text = mRm.GetString("S04042")
-                lblName.Text = rep.name
+                lblName.Text = Web.HttpUtility.HtmlEncode(rep.name)
             End If
         Else
             Response.End()
