@@ -201,4 +201,20 @@ Public Class AdminTests
         Dim page As String = m_site.Pages.Open("dmLog.aspx?repid=91")
         Assert.True(page.Contains(">Specs &amp; Drawings<"), page)
     End Sub
+
+    ''' <summary>A login that must change its password (index.aspx opens sa/chgPwd.aspx?exp=2 for it) changes it on the
+    ''' server and database of its session, also where the link names none.</summary>
+    <Fact>
+    Public Sub AMustChangeLoginChangesItsPasswordOnItsSessionsDatabase()
+        m_site.AppSql("delete from ES_User where UserId = 79")
+        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, AccState) values (79, 0, 0, 'Lee Wong', 'lwong', 0)")
+        m_site.Pages.LogIn(AppSite.AppDb, 79)
+        Dim url As String = "sa/chgPwd.aspx?exp=2&login=lwong"
+        Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        form("txtNewPwd") = "n3w-Pass"
+        form("txtNewPwd1") = "n3w-Pass"
+        form("__EVENTTARGET") = "btnOk"
+        Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))
+        Assert.True(m_site.AppRows("select 1 from ES_User where UserId = 79 and UserPwd is not null") = 1, answer)
+    End Sub
 End Class

@@ -59,7 +59,7 @@ Public Class sa_chgPwd
         Try
             If Not thisConn.m_stateForEsCore3.isLocal OrElse ViewState("exp") = 2 Then
                 If ViewState("exp") = 2 Then
-                    state = DBHelper.GetConnBeforeLogin(ViewState("serverName").Trim, CInt(WebPubFunc.GetSettings("Port", 7777)), CType(ViewState("dbName"), String), "")
+                    state = DBHelper.GetConnBeforeLogin(thisConn.m_stateForEsCore3.server, CInt(WebPubFunc.GetSettings("Port", 7777)), thisConn.m_stateForEsCore3.db, "")
                 Else
                     state = DBHelper.GetConnBeforeLogin(thisConn.m_stateForEsCore3.server, thisConn.m_stateForEsCore3.port, thisConn.m_stateForEsCore3.db, "")
                 End If
@@ -115,7 +115,7 @@ Public Class sa_chgPwd
 
             If Not thisConn.m_stateForEsCore3.isLocal OrElse ViewState("exp") = 2 Then
                 If ViewState("exp") = 2 Then
-                    state = DBHelper.GetConnBeforeLogin(ViewState("serverName").Trim, CInt(WebPubFunc.GetSettings("Port", 7777)), CType(ViewState("dbName"), String), "")
+                    state = DBHelper.GetConnBeforeLogin(thisConn.m_stateForEsCore3.server, CInt(WebPubFunc.GetSettings("Port", 7777)), thisConn.m_stateForEsCore3.db, "")
                 Else
                     state = DBHelper.GetConnBeforeLogin(thisConn.m_stateForEsCore3.server, thisConn.m_stateForEsCore3.port, thisConn.m_stateForEsCore3.db, "")
                 End If
