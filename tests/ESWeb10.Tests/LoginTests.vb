@@ -252,4 +252,17 @@ Public Class PagesBeforeLoginTests
             Assert.Equal(0, m_site.AppRows("select 1 from ES_User where UserId = 78 and UserPwd = 'old'"))
         End Using
     End Sub
+
+    ''' <summary>The department tree (sys/selectDeptEx.aspx) opens before a login (noConn=1) on the server that the site is
+    ''' set to (web.config's Server); naming another server, it asks for the login.</summary>
+    <Fact>
+    Public Sub TheDepartmentTreeOpensBeforeALoginOnTheSitesServerOnly()
+        m_site.AppSql("insert into ES_Dept (DeptId, DeptName, Path, SuperId) select 74, 'Logistics', '0074', 0 where not exists (select 1 from ES_Dept where DeptId = 74)")
+        Using c = m_site.Client()
+            Assert.Contains("Logistics", c.GetStringAsync("sys/selectDeptEx.aspx?noConn=1&svr=127.0.0.1&db=" & AppSite.AppDb).Result)
+            Dim other As String = c.GetStringAsync("sys/selectDeptEx.aspx?noConn=1&svr=es2.test&db=" & AppSite.AppDb).Result
+            Assert.DoesNotContain("Logistics", other)
+            Assert.Contains("errNumber=3859", other)
+        End Using
+    End Sub
 End Class

@@ -13,7 +13,7 @@ Partial Class Appfunc_noticeList
 
             sSvr = Request.QueryString("svr")
             sApp = Request.QueryString("app")
-            If sSvr = String.Empty Then
+            If sSvr = String.Empty OrElse Not f_itemExists(sSvr, WebPubFunc.GetSettings("Server", "")) Then
                 Return
             End If
             If sApp = String.Empty Then

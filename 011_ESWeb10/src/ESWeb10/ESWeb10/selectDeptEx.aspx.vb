@@ -15,7 +15,7 @@ Partial Public Class sysSelectDepts
         Dim db As String = ""
 
         If Not Page.IsPostBack Then
-            If Not Request.QueryString("noConn") Is Nothing AndAlso Request.QueryString("noConn") = "1" Then
+            If Not Request.QueryString("noConn") Is Nothing AndAlso Request.QueryString("noConn") = "1" AndAlso f_itemExists(Request.QueryString("svr"), GetSettings("Server", "")) Then
                 ViewState.Add("Logined", False)
             Else
                 ViewState.Add("Logined", True)
