@@ -68,10 +68,13 @@ Namespace ESWeb10
             Dim msin As New IO.MemoryStream(data)
             Dim sin As IO.Stream = New ICSharpCode.SharpZipLib.GZip.GZipInputStream(msin)
             Dim ms As New IO.MemoryStream
+            ' Unpacked, the data may be no larger than a request that the site takes (httpRuntime's maxRequestLength, in KB).
+            Dim maxLength As Long = CType(System.Web.Configuration.WebConfigurationManager.GetSection("system.web/httpRuntime"), System.Web.Configuration.HttpRuntimeSection).MaxRequestLength * 1024L
             While True
                 i = sin.Read(buffer, 0, buffer.Length)
                 If i <= 0 Then Exit While
                 ms.Write(buffer, 0, i)
+                If ms.Length > maxLength Then Throw New HttpException(400, "The view state is larger than a request may be.")
             End While
             sin.Close()
             Dim d As Byte() = ms.ToArray
