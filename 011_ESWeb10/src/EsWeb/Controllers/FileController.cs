@@ -88,7 +88,8 @@ namespace EsWeb.Controllers
         public ActionResult Download(string path, string name = "", string contentType = "")
         {
             path = path.TrimStart('/');
-            if (path.StartsWith("chart/"))//只开放图表导出的文件下载
+            var chartDir = Path.GetFullPath(Util.MapPath("~/chart")).TrimEnd('\\', '/') + Path.DirectorySeparatorChar;
+            if (path.StartsWith("chart/") && Path.GetFullPath(Util.MapPath("~/" + path).Replace('\\', '/')).StartsWith(chartDir, StringComparison.OrdinalIgnoreCase))//只开放图表导出的文件（chart目录内的）下载
             {
                 var fileName = Util.MapPath("~/" + path);
                 if (!System.IO.File.Exists(fileName))
@@ -381,7 +382,8 @@ namespace EsWeb.Controllers
             {
                 //图表移动端显示
                 src = HttpUtility.UrlDecode(src.TrimStart('/'));
-                if (src.StartsWith("chart/"))
+                var chartDir = Path.GetFullPath(Util.MapPath("~/chart")).TrimEnd('\\', '/') + Path.DirectorySeparatorChar;
+                if (src.StartsWith("chart/") && Path.GetFullPath(Util.MapPath("~/" + src).Replace('\\', '/')).StartsWith(chartDir, StringComparison.OrdinalIgnoreCase))
                 {
                     file = Util.MapPath("~/" + src.TrimStart('/'));
                 }
