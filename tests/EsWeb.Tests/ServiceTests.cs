@@ -113,19 +113,39 @@ namespace EsWeb.Tests
             }
         }
 
+        /// <summary>A master-data bus's sync (POST MDMUser, MDMDept) of the records given, its caller named by Basic authentication when a user is given.</summary>
+        string MdmSync(string controller, object records, string user = null, string password = null)
+        {
+            string body = JsonConvert.SerializeObject(new { esbInfo = new { instId = "1" }, requestInfo = new { ESB = new { DATA = new { DATAINFOS = new { PUUID = "p1", NOTDELNOGIVE = 1, DATAINFO = records } } } } });
+            using (var c = m_site.Client())
+            {
+                var req = new HttpRequestMessage(HttpMethod.Post, controller) { Content = new StringContent(body, Encoding.UTF8, "application/json") };
+                if (user != null) req.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + password)));
+                return c.SendAsync(req).Result.Content.ReadAsStringAsync().Result;
+            }
+        }
+
         /// <summary>The master-data bus's user sync (POST MDMUser): a user that left (DESC9 LOFF) is disabled in each application.</summary>
         [Fact]
         public void MdmUserSyncDisablesAUserThatLeft()
         {
             ESUser u = m_site.NewUser("Pw-12345");
-            string body = JsonConvert.SerializeObject(new { esbInfo = new { instId = "1" }, requestInfo = new { ESB = new { DATA = new { DATAINFOS = new { PUUID = "p1",
-                DATAINFO = new[] { new { CODE = "c1", UUID = "u1", DESC6 = u.Login, DESC9 = "LOFF" } } } } } } });
-            using (var c = m_site.Client())
-            {
-                string answer = c.PostAsync("MDMUser", new StringContent(body, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result;
-                Assert.True(answer.Contains("\"SYNSTATUS\":\"0\""), answer);
-            }
+            string answer = MdmSync("MDMUser", new[] { new { CODE = "c1", UUID = "u1", DESC6 = u.Login, DESC9 = "LOFF" } }, Site.ServiceUser, Site.ServicePassword);
+            Assert.True(answer.Contains("\"SYNSTATUS\":\"0\""), answer);
             Assert.Equal(2, Convert.ToInt32(m_site.Scalar("select AccState from ES_User where UserLogin = '" + u.Login + "'")));
+        }
+
+        /// <summary>The master-data bus's department sync (POST MDMDept) adds a department to each application, for a caller of WebServiceConfig.config only.</summary>
+        [Fact]
+        public void MdmDeptSyncAddsTheDepartmentForItsConfiguredCallerOnly()
+        {
+            string no = m_site.Unique("mdm");
+            var depts = new[] { new { CODE = "c1", UUID = "u1", DESC1 = no, DESC3 = "Dept " + no, DESC12 = "false" } };
+            Assert.Contains("\"returnStatus\":\"E\"", MdmSync("MDMDept", depts));
+            Assert.Null(m_site.Scalar("select DeptId from ES_Dept where DeptNo = '" + no + "'"));
+            string answer = MdmSync("MDMDept", depts, Site.ServiceUser, Site.ServicePassword);
+            Assert.True(answer.Contains("\"SYNSTATUS\":\"0\""), answer);
+            Assert.Equal("Dept " + no, m_site.Scalar("select DeptName from ES_Dept where DeptNo = '" + no + "'"));
         }
 
         /// <summary>The mobile site's settings before a login (MbLoginController.GetConfig), for the application named.</summary>

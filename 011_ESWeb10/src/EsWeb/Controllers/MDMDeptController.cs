@@ -23,7 +23,7 @@ namespace EsWeb.Controllers
         }
         /// <summary>
         /// 这两个类仅用于MDM接口和单点登录两个接口，不能允许用户直接访问。
-        /// 因为任何人只要知道系统账户、MDM账套名以及几个固定的超级用户账户就能直接进入，故不用登录验证
+        /// 主数据总线不登录，故不用登录验证：调用方以HTTP Basic认证提交WebServiceConfig.config中的用户和密码（同UserManage.asmx）
         /// </summary>
         /// <returns></returns>
         [HttpPost]
@@ -61,6 +61,10 @@ namespace EsWeb.Controllers
                 if (inputDept == null)
                 {
                     throw new Exception("请求报文解析失败");
+                }
+                if (!WebService.ServiceConfig.Config.Valid(Request))
+                {
+                    throw new Exception(Util.GetString(Resources.res.ResourceManager, "R83258", "请检查WebServiceConfig.config，1、是否已开启WebService 功能。2、密码是否设置正确。"));
                 }
 
                 Pubfunc.f_appItemToList("开始处理数据更新...", ref exceptMsg, "->");

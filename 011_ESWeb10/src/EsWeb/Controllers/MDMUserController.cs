@@ -71,6 +71,8 @@ namespace EsWeb.Controllers
                 oInputData = JsonConvert.DeserializeObject<Models.MDMInputUser>(sInput);
                 if (oInputData == null)
                     throw new Exception("请求报文解析失败");
+                if (!WebService.ServiceConfig.Config.Valid(Request))
+                    throw new Exception(Util.GetString(Resources.res.ResourceManager, "R83258", "请检查WebServiceConfig.config，1、是否已开启WebService 功能。2、密码是否设置正确。"));
                 
                 Pubfunc.f_appItemToList("开始处理数据更新...", ref sStep, "->", false);
                 List<Models.MDMUser> coUsers = oInputData.requestInfo.ESB.DATA.DATAINFOS.DATAINFO;

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Xml;
 using System.IO;
+using System.Text;
 
 namespace EsWeb.WebService
 {
@@ -32,6 +33,14 @@ namespace EsWeb.WebService
                 return wsUsers[user] == password;//要求密码区分大小写！
             }
             return false;
+        }
+
+        /// <summary>Valid for a caller over plain HTTP (the master-data syncs MDMUser, MDMDept), who names himself by Basic authentication (user:password).</summary>
+        public bool Valid(System.Web.HttpRequestBase request)
+        {
+            string auth = request.Headers["Authorization"] ?? "";
+            string[] up = Encoding.UTF8.GetString(Convert.FromBase64String(auth.StartsWith("Basic ") ? auth.Substring(6) : "")).Split(new[] { ':' }, 2);
+            return Valid(up[0], up.Length > 1 ? up[1] : null);
         }
 
         private ServiceConfig()
