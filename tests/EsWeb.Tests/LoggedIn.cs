@@ -38,6 +38,8 @@ namespace EsWeb.Tests
         public readonly ConnInfo Conn;
         /// <summary>The estoken header each request carries (the login's JWT of this session).</summary>
         public string Token;
+        /// <summary>The page the browser is on, sent as each request's Referer when set.</summary>
+        public string Referrer;
 
         public LoggedIn(EsDatabase db, ESUser user, int feature = 8, CESEnum_LoginType loginType = CESEnum_LoginType.logESWeb)
         {
@@ -103,6 +105,7 @@ namespace EsWeb.Tests
         public Answer Send(string method, string url, object form = null, string json = null, params Upload[] files)
         {
             var w = new Worker(method, url, Token, form, json, files);
+            if (Referrer != null) w.Headers["Referer"] = Referrer;
             var ctx = new HttpContext(w);
             SessionStateUtility.AddHttpSessionStateToContext(ctx, m_session);
             HttpContext.Current = ctx;
@@ -169,6 +172,7 @@ namespace EsWeb.Tests
             readonly string m_method, m_path, m_query;
             readonly byte[] m_body;
             readonly Dictionary<string, string> m_headers = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            public Dictionary<string, string> Headers { get { return m_headers; } }
             public readonly MemoryStream Output = new MemoryStream();
             public readonly Dictionary<string, string> ResponseHeaders = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
             public int Status = 200;

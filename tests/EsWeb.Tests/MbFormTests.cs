@@ -41,6 +41,24 @@ namespace EsWeb.Tests
         }
 
         /// <summary>
+        /// The mobile design (MbFuncController, MobileDgn): a designer reaches the template he designs and is refused
+        /// another's, also from the mobile page.
+        /// </summary>
+        [Fact]
+        public void AMobileDesignerReachesOnlyTheTemplateHeDesigns()
+        {
+            ESUser admin = m_site.NewUserInRole("Pw-12345", "Administrators"), designer = m_site.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp mine = m_site.NewTemplate(m_site.As(admin), ref table), other = m_site.NewTemplate(m_site.As(admin), ref table);
+            Site.Exec(m_site.Dba(), "insert into ES_DesignAcl (UserId, ObjId, Dgn) values (" + designer.Id + ", " + mine.ObjId + ", 1)");
+            // A designer's login (this schema's view of system roles, ES_v_UserSysRole, gives none but the administrators').
+            var web = new LoggedIn(m_site, designer) { Referrer = "http://127.0.0.1/iesweb/m.html" };
+            web.Conn.m_stateForEsCore3.loginInfo.isDesigner = true;
+            LoggedIn.Ok(web.Get("api/MbFunc/GetAllKpi?rtId=" + mine.RtId));
+            Assert.Equal(403, web.Send("GET", "api/MbFunc/GetAllKpi?rtId=" + other.RtId).Status);
+        }
+
+        /// <summary>
         /// A form table's rows keep their own field properties when the form grows the table (RecordNum, as the
         /// form's load does) and when rows are inserted and removed.
         /// </summary>

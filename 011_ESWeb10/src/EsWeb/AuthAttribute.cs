@@ -282,12 +282,6 @@ namespace EsWeb
 
             if (filterContext.Result != null) return;
 
-            var path = filterContext.HttpContext.Request.GetReferrerAbsolutePath();
-            if (path.EndsWith("/m") || path.Contains("/m.html") || path.Contains("/m/"))
-            {
-                return;
-            }
-
             if (!HasMobileDgnAuth(filterContext.HttpContext))
             {
                 filterContext.Result = new ApiResult() { ret = -1, code = 403, msg = Util.GetString(Resources.res.ResourceManager, "R80716", "当前用户没有权限") };
