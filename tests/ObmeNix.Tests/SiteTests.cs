@@ -206,7 +206,7 @@ namespace ObmeNix.Tests
             q.Ds.DtId = dt.Id;
             q.Ds.DtName = dt.Name;
             foreach (ESDBField f in dt.Fields)
-                q.AddFld(new cESQryFld { FldId = f.Id, FldName = f.Name, BaseType = f.BaseType, RealName = f.RealName, DtId = dt.Id });
+                q.AddFld(new cESQryFld { FldId = f.Id, FldName = f.Name, BaseType = f.BaseType, RealName = f.RealName, DtId = dt.Id, IsFilter = true });
             var qr = new ESQryRepo();
             qr.Connect(st, "", "");
             Assert.True(qr.Save(ref q), qr.ErrDescription);
@@ -224,6 +224,10 @@ namespace ObmeNix.Tests
             Assert.True((int)next["ErrNo"] == 0, next.ToString());
             Assert.Equal(3, (int)next["itemCount"]);
             Assert.Equal(3, System.Text.RegularExpressions.Regex.Matches((string)next["dv"], "<td>item [0-9]+</td>").Count);
+            // A search text finds the rows holding it, and no others.
+            EsDatabase.Exec(dba, "insert into " + table.Name + " (Item) values ('Where next')");
+            page = site.Pages.Get("Qry/Index?id=" + q.Id + "&filter=23");
+            Assert.True(page.StartsWith("200") && page.Contains("<td>item 23</td>") && !page.Contains("Where next"), page);
         }
 
         [Fact]

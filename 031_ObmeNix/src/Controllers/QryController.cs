@@ -68,7 +68,7 @@ namespace ObmeNix.Controllers
             ViewBag.MyQxCacheKey = ViewBag.QxCacheKey;
             ViewBag.isMob = Request.UserAgent != null && Request.UserAgent.Contains("Mob");
 
-            if (!m_ds.GetPage(1, string.IsNullOrEmpty(filter) ? "" : " Where " + filter + " "))
+            if (!m_ds.GetPage(1, filter))
                 return View("Error", m_ds.ErrInfo);
             
             m_ds.Filter = filter;
@@ -92,7 +92,7 @@ namespace ObmeNix.Controllers
                     return Newtonsoft.Json.JsonConvert.SerializeObject(d);
                 }
 
-                if (!m_ds.GetPage(pageNo, string.IsNullOrEmpty(filter) ? "" : " Where " + filter + " "))
+                if (!m_ds.GetPage(pageNo, filter))
                 {
                     d["ErrNo"] = m_ds.ErrInfo.ErrNumber;
                     d.Add("ErrMsg", m_ds.ErrInfo.ErrDescription);
