@@ -265,4 +265,27 @@ Public Class PagesBeforeLoginTests
             Assert.Contains("errNumber=3859", other)
         End Using
     End Sub
+
+    ''' <summary>The account request (Main/userreqN.aspx) and the password reset (frmPubResetPwd.aspx) open, before a login,
+    ''' only the server that the site is set to, as the department tree does: naming another server, neither registers an
+    ''' account nor sets a code.</summary>
+    <Fact>
+    Public Sub TheAccountRequestAndThePasswordResetOpenTheSitesServerOnly()
+        m_site.SysSql("insert into ES_SysInfo (Id) select 1 where not exists (select 1 from ES_SysInfo where Id = 1)")
+        m_site.SysSql("update ES_SysInfo set UseSMS = 1 where Id = 1")
+        m_site.AppSql("delete from ES_User where UserId = 77 or UserLogin = 'kroe'")
+        m_site.AppSql("insert into ES_User (UserId, UType, BuiltIn, UserName, UserLogin, UserPwd, AccState, MobilePhone) values (77, 0, 0, 'Lea Noor', 'lnoor', 'old', 0, '13800000077')")
+        Using c = m_site.Client()
+            Dim url As String = "Main/userreqN.aspx?svr=es2.test&db=" & AppSite.AppDb
+            Dim form As Dictionary(Of String, String) = Site.FormFields(c.GetStringAsync(url).Result)
+            form("txtName") = "Kim Roe" : form("txtLogin") = "kroe" : form("btnSubmit") = "OK"
+            form.Remove("btnReset") : form.Remove("btnBack")
+            c.PostAsync(url, New FormUrlEncodedContent(form)).Wait()
+            url = "frmPubResetPwd.aspx?server=es2.test&app=" & AppSite.AppDb & "&userLogin=lnoor"
+            form = Site.FormFields(c.GetStringAsync(url).Result)
+            form.Remove("btnChangePwd")
+            c.PostAsync(url, New FormUrlEncodedContent(form)).Wait()
+        End Using
+        Assert.Equal("0 0", m_site.AppRows("select 1 from ES_User where UserLogin = 'kroe'") & " " & m_site.AppRows("select 1 from ES_User where UserId = 77 and SmsVCode is not null"))
+    End Sub
 End Class

@@ -17,7 +17,7 @@ Partial Public Class frmPubResetPwd
             btnSendVerCode.Text = mRm.GetString("S5803")
             btnChangePwd.Text = mRm.GetString("S00058") '修改密码
 
-            ViewState("server") = Request.QueryString("server")
+            ViewState("server") = If(f_itemExists(Request.QueryString("server"), WebPubFunc.GetSettings("Server", "")), Request.QueryString("server"), Nothing)
             ViewState("app") = Request.QueryString("app")
             ViewState("userLogin") = Request.QueryString("userLogin")
             ViewState("port") = WebPubFunc.GetSettings("Port", 7777)

@@ -89,6 +89,7 @@ Partial Class main_userreqN
 
         Dim svrId As String = hidServer.Value
         Dim dbId As String = hidDb.Value
+        If Not f_itemExists(svrId, WebPubFunc.GetSettings("Server", "")) Then Exit Sub
         Dim port As Integer = CInt(WebPubFunc.GetSettings("Port", "7777"))
         Dim argEsUserRepo As New ESUserRepo()
         Dim conn As CESTypeConnState = Nothing
