@@ -103,6 +103,15 @@ Public Class PagesTests
         Assert.True(answer.Contains("""isOk"":true") AndAlso Not File.Exists(Path.Combine(m_site.Root, "chart", "r9_Terms.txt")), answer)
     End Sub
 
+    ''' <summary>delFile.aspx deletes the file of the chart folder that it is given.</summary>
+    <Fact>
+    Public Sub AChartFileIsDeleted()
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        File.WriteAllText(Path.Combine(m_site.Root, "chart", "d9_Terms.txt"), "Terms")
+        Dim answer As String = m_site.Pages.Open("RequestUrl/delFile.aspx?sfN=d9_Terms.txt", xhr:=True)
+        Assert.True(answer.Contains("""isOk"":true") AndAlso Not File.Exists(Path.Combine(m_site.Root, "chart", "d9_Terms.txt")), answer)
+    End Sub
+
     ''' <summary>FilesView.aspx shows a file of the chart folder (a link's file, as ExcelView.GetPicFileToLocal names it) by
     ''' unpacking it into the user's folder of the cell, and unpacks no file from outside the chart folder.</summary>
     <Fact>

@@ -43,7 +43,7 @@ Partial Public Class delFile
 
     Private Function IsInFolder(ByVal sFolder As String, ByVal sPath As String) As Boolean
         Try
-            Dim sBase As String = System.IO.Path.GetFullPath(sFolder).TrimEnd("\"c) + "\"
+            Dim sBase As String = System.IO.Path.GetFullPath(sFolder).TrimEnd("\"c, System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar
             Dim sFull As String = System.IO.Path.GetFullPath(sPath)
             Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception

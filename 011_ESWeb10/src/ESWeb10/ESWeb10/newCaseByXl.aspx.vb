@@ -102,10 +102,10 @@ Public Class newCaseByXl
         sUsFileName = Request.Form("FileName").Trim
         sFullPath = sUsPath & "\" & sUsFileName
 
-        ' The trailing backslash stops a sibling folder such as <sesId>_u2 from passing the prefix
+        ' The trailing separator stops a sibling folder such as <sesId>_u2 from passing the prefix
         ' test. A FileName that resolves outside the folder, such as ..\x.xls, gets the default
         ' error reply.
-        Dim sUsBase As String = IO.Path.GetFullPath(sUsPath).TrimEnd("\"c) & "\"
+        Dim sUsBase As String = IO.Path.GetFullPath(sUsPath).TrimEnd("\"c, IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If Not IO.Path.GetFullPath(sFullPath).StartsWith(sUsBase, StringComparison.OrdinalIgnoreCase) Then
             Response.AppendHeader("xh-id", ESWeb10.inc.mainfunc.getXHID(Request.Headers))
             Response.Write(jsonOut)
